@@ -30,9 +30,9 @@ namespace ODataProvider
 
 		protected internal override string GetFieldValue(ColumnInfo item, string propertyName)
 		{
-			if (StringHelper.sN(propertyName, "CatalogName")) return item.GetCatalogName();
-			if (StringHelper.sN(propertyName, "SchemaName")) return item.GetSchemaName();
-			if (StringHelper.sN(propertyName, "TableName") || StringHelper.sN(propertyName, "ProcedureName")) return item.GetTableName();
+			if (StringHelper.EqualsIgnoreCase(propertyName, "CatalogName")) return item.GetCatalogName();
+			if (StringHelper.EqualsIgnoreCase(propertyName, "SchemaName")) return item.GetSchemaName();
+			if (StringHelper.EqualsIgnoreCase(propertyName, "TableName") || StringHelper.EqualsIgnoreCase(propertyName, "ProcedureName")) return item.GetTableName();
 			return item.GetColumnName();
 		}
 	}

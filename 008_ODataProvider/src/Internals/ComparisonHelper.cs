@@ -59,7 +59,7 @@ namespace ODataProvider
 			if (TryDate(left, out x) && TryDate(right, out y)) return x.CompareTo(y);
 			if (left is bool || right is bool)
 			{
-				bool p = StringHelper.sh(Text(left), false), q = StringHelper.sh(Text(right), false);
+				bool p = StringHelper.ToBool(Text(left), false), q = StringHelper.ToBool(Text(right), false);
 				return p.CompareTo(q);
 			}
 			return string.Compare(Text(left), Text(right), StringComparison.OrdinalIgnoreCase);

@@ -115,10 +115,10 @@ namespace ODataProvider
 			System.Text.StringBuilder written = new System.Text.StringBuilder();
 			foreach (ParsedSettings pair in config.Pairs)
 			{
-				o.s(StringHelper.GO(pair.E), pair.M);
+				o.s(StringHelper.ToLowerCase(pair.E), pair.M);
 				if (g != null)
 				{
-					g.SetConnectionValue(StringHelper.GO(pair.E), pair.M);
+					g.SetConnectionValue(StringHelper.ToLowerCase(pair.E), pair.M);
 				}
 				written.Append(pair.E).Append('=').Append(pair.M).Append(';');
 			}
@@ -136,7 +136,7 @@ namespace ODataProvider
 			SharePointConnection2 connection = g;
 			string r0 = Restriction(restrictions, 0), r1 = Restriction(restrictions, 1), r2 = Restriction(restrictions, 2);
 			DataTable table = new DataTable(collection);
-			if (StringHelper.sN(collection, SchemaCollections.X))
+			if (StringHelper.EqualsIgnoreCase(collection, SchemaCollections.X))
 			{
 				table.Columns.Add("CollectionName");
 				table.Columns.Add("NumberOfRestrictions", typeof(int));
@@ -146,16 +146,16 @@ namespace ODataProvider
 					table.Rows.Add(name, name == SchemaCollections.X ? 0 : 3, 3);
 				}
 			}
-			else if (StringHelper.sN(collection, "Tables") || StringHelper.sN(collection, "Views"))
+			else if (StringHelper.EqualsIgnoreCase(collection, "Tables") || StringHelper.EqualsIgnoreCase(collection, "Views"))
 			{
 				table.Columns.Add("TABLE_CATALOG"); table.Columns.Add("TABLE_SCHEMA"); table.Columns.Add("TABLE_NAME"); table.Columns.Add("TABLE_TYPE"); table.Columns.Add("DESCRIPTION");
-				TableInfo[] tables = StringHelper.sN(collection, "Views") ? connection.GetViews(r0, r1, r2) : connection.GetTables(r0, r1, r2);
+				TableInfo[] tables = StringHelper.EqualsIgnoreCase(collection, "Views") ? connection.GetViews(r0, r1, r2) : connection.GetTables(r0, r1, r2);
 				foreach (TableInfo t in tables)
 				{
 					table.Rows.Add(t.GetCatalogName(), t.GetSchemaName(), t.GetTableName(), t.GetTableType(), t.GetDescription());
 				}
 			}
-			else if (StringHelper.sN(collection, "Columns"))
+			else if (StringHelper.EqualsIgnoreCase(collection, "Columns"))
 			{
 				table.Columns.Add("TABLE_CATALOG"); table.Columns.Add("TABLE_SCHEMA"); table.Columns.Add("TABLE_NAME"); table.Columns.Add("COLUMN_NAME");
 				table.Columns.Add("DATA_TYPE"); table.Columns.Add("ORDINAL_POSITION", typeof(int)); table.Columns.Add("IS_NULLABLE", typeof(bool)); table.Columns.Add("IS_KEY", typeof(bool)); table.Columns.Add("DESCRIPTION");
@@ -164,7 +164,7 @@ namespace ODataProvider
 					table.Rows.Add(c.GetCatalogName(), c.GetSchemaName(), c.GetTableName(), c.GetColumnName(), c.GetDataTypeName(), c.GetOrdinal(), c.GetIsNullable(), c.GetIsKey(), c.GetDescription());
 				}
 			}
-			else if (StringHelper.sN(collection, "Procedures"))
+			else if (StringHelper.EqualsIgnoreCase(collection, "Procedures"))
 			{
 				table.Columns.Add("SPECIFIC_CATALOG"); table.Columns.Add("SPECIFIC_SCHEMA"); table.Columns.Add("SPECIFIC_NAME");
 				foreach (SpInfo p in connection.GetProcedures(r0, r1, r2))
@@ -172,7 +172,7 @@ namespace ODataProvider
 					table.Rows.Add(p.GetCatalogName(), p.GetSchemaName(), p.GetProcedureName());
 				}
 			}
-			else if (StringHelper.sN(collection, SchemaCollections.ProcedureParameters))
+			else if (StringHelper.EqualsIgnoreCase(collection, SchemaCollections.ProcedureParameters))
 			{
 				table.Columns.Add("PARAMETER_NAME"); table.Columns.Add("DATA_TYPE", typeof(Type)); table.Columns.Add("PARAMETER_MODE");
 				foreach (SpParameterInfo p in connection.GetProcedureParameters(null, null, r0 ?? r2))

@@ -426,7 +426,7 @@ namespace ODataProvider
 				BuilderState row = rows[i];
 				string name = row.Dk("ColumnName") ?? row.Dk("name");
 				if (StringHelper.GD(name)) continue;
-				int size = StringHelper.ss(row.Dk("Length"), 2000);
+				int size = StringHelper.ToInt(row.Dk("Length"), 2000);
 				columns.Y(new ColumnInfo(name, ColumnInfo.DATA_TYPE_VARCHAR, size));
 			}
 			return columns;

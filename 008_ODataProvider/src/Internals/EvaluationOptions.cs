@@ -30,7 +30,7 @@ namespace ODataProvider
 		public CultureInfo O() { return this.culture; }
 
 		/// <summary>The culture of the name; "Current" is the current one.</summary>
-		public static CultureInfo JA(string name) { return StringHelper.sN(name, "Current") ? CultureInfo.CurrentCulture : Jn(name); }
+		public static CultureInfo JA(string name) { return StringHelper.EqualsIgnoreCase(name, "Current") ? CultureInfo.CurrentCulture : Jn(name); }
 
 		/// <summary>The culture of the name; the invariant one when there is none.</summary>
 		public static CultureInfo Jn(string name) { return StringHelper.GD(name) ? CultureInfo.InvariantCulture : CultureInfo.GetCultureInfo(name); }
@@ -41,7 +41,7 @@ namespace ODataProvider
 			if (text == null) return null;
 			switch (dataType)
 			{
-				case ColumnInfo.DATA_TYPE_BOOLEAN: return StringHelper.sh(text, false);
+				case ColumnInfo.DATA_TYPE_BOOLEAN: return StringHelper.ToBool(text, false);
 				case ColumnInfo.DATA_TYPE_DATE:
 				case ColumnInfo.DATA_TYPE_TIMESTAMP:
 				case ColumnInfo.DATA_TYPE_TIME: return DateTime.Parse(text, this.culture);

@@ -46,19 +46,19 @@ namespace ODataProvider
 
 		private int GetInt(string name, int value)
 		{
-			return StringHelper.ss(Get(name), value);
+			return StringHelper.ToInt(Get(name), value);
 		}
 
 		private bool GetBool(string name)
 		{
-			return StringHelper.sh(Get(name), false);
+			return StringHelper.ToBool(Get(name), false);
 		}
 
 		private bool? GetFlag(string name)
 		{
 			string value = Get(name);
 			if (StringHelper.GD(value)) return null;
-			return StringHelper.sh(value, false);
+			return StringHelper.ToBool(value, false);
 		}
 
 		/// <summary>The URL.</summary>
@@ -209,7 +209,7 @@ namespace ODataProvider
 			string value = Get("retrystatuscodes");
 			if (StringHelper.GD(value)) return new int[0];
 			List<int> codes = new List<int>();
-			foreach (string code in value.Split(',')) codes.Add(StringHelper.ss(code.Trim(), 0));
+			foreach (string code in value.Split(',')) codes.Add(StringHelper.ToInt(code.Trim(), 0));
 			return codes.ToArray();
 		}
 

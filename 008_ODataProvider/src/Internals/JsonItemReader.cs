@@ -90,7 +90,7 @@ namespace ODataProvider
 			if (inputMode != X) { FeedChars(buffer, offset, count); return; }
 			try { json.Parse(buffer, offset, count); }
 			catch (CompileException) { throw; }
-			catch (Exception ex) { throw new CompileException("500", StringHelper.WL(ex)); }
+			catch (Exception ex) { throw new CompileException("500", StringHelper.GetMessage(ex)); }
 		}
 
 		/// <summary>Reads a whole document and hands on its rows.</summary>

@@ -65,8 +65,8 @@ namespace ODataProvider
 			for (int i = 0; i < this.g.Count; i++)
 			{
 				IndexInfo index = this.g[i];
-				if (StringHelper.sN(index.GetCatalogName() ?? "", catalog ?? "") && StringHelper.sN(index.GetSchemaName() ?? "", schema ?? "")
-					&& StringHelper.sN(index.GetTableName(), table) && StringHelper.sN(index.GetColumnName(), column)) return i;
+				if (StringHelper.EqualsIgnoreCase(index.GetCatalogName() ?? "", catalog ?? "") && StringHelper.EqualsIgnoreCase(index.GetSchemaName() ?? "", schema ?? "")
+					&& StringHelper.EqualsIgnoreCase(index.GetTableName(), table) && StringHelper.EqualsIgnoreCase(index.GetColumnName(), column)) return i;
 			}
 			return -1;
 		}
@@ -75,10 +75,10 @@ namespace ODataProvider
 
 		protected internal override string GetFieldValue(IndexInfo item, string propertyName)
 		{
-			if (StringHelper.sN(propertyName, "CatalogName")) return item.GetCatalogName();
-			if (StringHelper.sN(propertyName, "SchemaName")) return item.GetSchemaName();
-			if (StringHelper.sN(propertyName, "TableName")) return item.GetTableName();
-			if (StringHelper.sN(propertyName, "ColumnName")) return item.GetColumnName();
+			if (StringHelper.EqualsIgnoreCase(propertyName, "CatalogName")) return item.GetCatalogName();
+			if (StringHelper.EqualsIgnoreCase(propertyName, "SchemaName")) return item.GetSchemaName();
+			if (StringHelper.EqualsIgnoreCase(propertyName, "TableName")) return item.GetTableName();
+			if (StringHelper.EqualsIgnoreCase(propertyName, "ColumnName")) return item.GetColumnName();
 			return item.GetIndexName();
 		}
 	}

@@ -398,7 +398,7 @@ namespace ODataProvider
 		}
 
 		/// <summary>Whether two texts are equal, case ignored.</summary>
-		public static bool e(string first, string second) { return sN(first, second); }
+		public static bool e(string first, string second) { return EqualsIgnoreCase(first, second); }
 	}
 
 	/// <summary>A text built piece by piece.</summary>
@@ -458,7 +458,7 @@ namespace ODataProvider
 			SqlCriteria compare = criteria as SqlCriteria;
 			if (compare == null) return;
 			SqlGeneralColumn left = compare.GetLeft() as SqlGeneralColumn;
-			if (left == null || !StringHelper.sN(left.GetColumnName(), column)) return;
+			if (left == null || !StringHelper.EqualsIgnoreCase(left.GetColumnName(), column)) return;
 			if (compare.GetOperator() == ComparisonType.IN && compare.GetRight() is SqlExpressionList)
 			{
 				values.AddRange(((SqlExpressionList)compare.GetRight()).GetExprList());
@@ -558,7 +558,7 @@ namespace ODataProvider
 			{
 				foreach (KeyValuePair<string, object> pair in extraInfo) info.Add(pair.Key, pair.Value == null ? null : pair.Value.ToString());
 			}
-			int columnSize = StringHelper.ss(size, 0);
+			int columnSize = StringHelper.ToInt(size, 0);
 			return new ColumnInfo(ordinal, column, catalog, schema, table, column, TypeNameMapper.Code(typeName), columnSize, 0, 0, typeName,
 				isGenerated, false, isHidden, !isKey, isReadOnly, isKey, isAutoIncrement, description ?? "", reference ?? "", info);
 		}
@@ -574,7 +574,7 @@ namespace ODataProvider
 				if (equals <= 0) continue;
 				string table = entry.Substring(0, equals).Trim();
 				string column = entry.Substring(equals + 1).Trim();
-				if (table == "*" || tablePattern == null || StringHelper.sN(table, tablePattern)) columns.Add(new PseudoColumnSetting(table, column));
+				if (table == "*" || tablePattern == null || StringHelper.EqualsIgnoreCase(table, tablePattern)) columns.Add(new PseudoColumnSetting(table, column));
 			}
 			return columns;
 		}
@@ -584,7 +584,7 @@ namespace ODataProvider
 		{
 			foreach (PseudoColumnSetting entry in columns)
 			{
-				if (entry.Column == "*" || StringHelper.sN(entry.Column, column)) return true;
+				if (entry.Column == "*" || StringHelper.EqualsIgnoreCase(entry.Column, column)) return true;
 			}
 			return false;
 		}

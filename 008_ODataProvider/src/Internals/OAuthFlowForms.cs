@@ -8,15 +8,6 @@ namespace ODataProvider
 
 	internal static partial class StringHelper
 	{
-		/// <summary>The text, or the default when it is empty (sB).</summary>
-		public static string IfEmpty(string text, string defaultValue) { return sB(text, defaultValue); }
-
-		/// <summary>The text as a number, or the default (ss).</summary>
-		public static int ToInt(string text, int defaultValue) { return ss(text, defaultValue); }
-
-		/// <summary>The text as a flag, or the default (sh).</summary>
-		public static bool ToBool(string text, bool defaultValue) { return sh(text, defaultValue); }
-
 		/// <summary>Whether the text holds the other.</summary>
 		public static bool Contains(string text, string part) { return text != null && part != null && text.Contains(part); }
 

@@ -42,7 +42,7 @@ namespace ODataProvider
 		public static string toText(string value) { return value ?? ""; }
 		public static int toInt(string value) { return GR(value); }
 		public static string format(string text, string[] values) { return Uo(text, values); }
-		public static bool toBoolean(string value, bool defaultValue) { return sh(value, defaultValue); }
+		public static bool toBoolean(string value, bool defaultValue) { return ToBool(value, defaultValue); }
 		public static string valueOf(string value) { return value; }
 
 		/// <summary>

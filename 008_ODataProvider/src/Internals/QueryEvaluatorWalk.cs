@@ -156,7 +156,7 @@ namespace ODataProvider
 				BuilderState row = rows[i];
 				string name = row.Dk("ColumnName") ?? row.Dk("BaseColumnName");
 				int dataType = TypeNameMapper.Code(row.Dk("DataType") ?? row.Dk("TypeName"));
-				int size = StringHelper.ss(row.Dk("ColumnSize") ?? row.Dk("Length"), 2000);
+				int size = StringHelper.ToInt(row.Dk("ColumnSize") ?? row.Dk("Length"), 2000);
 				columns[i] = new EvdeFen.Sql.ColumnInfo(tableName, tableName, name, name, dataType, size);
 			}
 			return columns;

@@ -171,7 +171,7 @@ namespace ODataProvider
 			object v = value.Cx();
 			if (v is bool) return (bool)v ? True : False;
 			if (EvaluatedResult.IsNumber(v)) return Convert.ToDecimal(v) != 0m ? True : False;
-			return StringHelper.sh(Convert.ToString(v), false) ? True : False;
+			return StringHelper.ToBool(Convert.ToString(v), false) ? True : False;
 		}
 	}
 
@@ -391,7 +391,7 @@ namespace ODataProvider
 			{
 				switch (dataType)
 				{
-					case ColumnInfo.DATA_TYPE_BOOLEAN: v = v is bool ? v : (EvaluatedResult.IsNumber(v) ? (object)(Convert.ToDecimal(v) != 0m) : StringHelper.sh(Convert.ToString(v, invariant), false)); break;
+					case ColumnInfo.DATA_TYPE_BOOLEAN: v = v is bool ? v : (EvaluatedResult.IsNumber(v) ? (object)(Convert.ToDecimal(v) != 0m) : StringHelper.ToBool(Convert.ToString(v, invariant), false)); break;
 					case ColumnInfo.DATA_TYPE_TINYINT:
 					case ColumnInfo.DATA_TYPE_SMALLINT:
 					case ColumnInfo.DATA_TYPE_INTEGER:

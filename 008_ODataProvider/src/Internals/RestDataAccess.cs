@@ -67,7 +67,7 @@ namespace ODataProvider
 			foreach (BuilderState row in Run(script, null, new PropertyBag(), null, null))
 			{
 				string tableName = row.Dk("TableName");
-				if (name != null && !StringHelper.sN(name, tableName)) continue;
+				if (name != null && !StringHelper.EqualsIgnoreCase(name, tableName)) continue;
 				System.Collections.Hashtable extra = new System.Collections.Hashtable(StringComparer.OrdinalIgnoreCase);
 				foreach (string key in row.Dw()) extra[key] = row.Dk(key);
 				tables.Add(new TableInfo(connection.GetCatalogName(), connection.GetSchemaName(), tableName, type, null, row.Dk("Description"), false, extra));
@@ -86,7 +86,7 @@ namespace ODataProvider
 				ColumnIndexMap extra = new ColumnIndexMap();
 				foreach (string key in row.Dw()) if (key.StartsWith("other:", StringComparison.OrdinalIgnoreCase)) extra[key] = row.Dk(key);
 				columns.Add(ColumnInfoFactory.C(connection.GetCatalogName(), connection.GetSchemaName(), table, row.Dk("ColumnName"), row.Dk("ColumnSize"), columns.Count, row.Dk("DataTypeName") ?? row.Dk("DataType"),
-					StringHelper.sh(row.Dk("IsKey"), false), StringHelper.sh(row.Dk("IsReadOnly"), false), null, row.Dk("Description"), null, null, false, null, false, false, null, extra));
+					StringHelper.ToBool(row.Dk("IsKey"), false), StringHelper.ToBool(row.Dk("IsReadOnly"), false), null, row.Dk("Description"), null, null, false, null, false, false, null, extra));
 			}
 			return columns.ToArray();
 		}
@@ -138,7 +138,7 @@ namespace ODataProvider
 		private static int Affected(List<BuilderState> rows)
 		{
 			int affected = 0;
-			foreach (BuilderState row in rows) affected += StringHelper.ss(row.Dk("@affectedrows"), 0);
+			foreach (BuilderState row in rows) affected += StringHelper.ToInt(row.Dk("@affectedrows"), 0);
 			return affected;
 		}
 
@@ -173,7 +173,7 @@ namespace ODataProvider
 		private static void ExecuteOperation(CommandArguments args)
 		{
 			string name = args.DL("operationname");
-			if (StringHelper.sN(name, "GetOAuthAccessToken") || StringHelper.sN(name, "GetOAuthAuthorizationURL") || StringHelper.sN(name, "RefreshOAuthAccessToken"))
+			if (StringHelper.EqualsIgnoreCase(name, "GetOAuthAccessToken") || StringHelper.EqualsIgnoreCase(name, "GetOAuthAuthorizationURL") || StringHelper.EqualsIgnoreCase(name, "RefreshOAuthAccessToken"))
 			{
 				throw ErrorFactory2.e("ExecutionException", "The procedure {0} signs in through Azure AD with the embedded client credentials, which are not decoded in this build.", name);
 			}
@@ -182,8 +182,8 @@ namespace ODataProvider
 			StringHelper.jL(args.Qt(), request, false);
 			ConnectionAuthHelper.ApplyConnectionProperties(args, request, connection);
 			SsoAuthenticator.ConfigureSsoCookie(connection, args, request);
-			if (StringHelper.sN(name, "DownloadDocument")) args.LJ(new LibraryDocumentDownloadOperation(), request);
-			else if (StringHelper.sN(name, "DownloadAttachment")) args.LJ(new SiteFileDownloadOperation(), request);
+			if (StringHelper.EqualsIgnoreCase(name, "DownloadDocument")) args.LJ(new LibraryDocumentDownloadOperation(), request);
+			else if (StringHelper.EqualsIgnoreCase(name, "DownloadAttachment")) args.LJ(new SiteFileDownloadOperation(), request);
 		}
 
 		/// <summary>

@@ -45,7 +45,7 @@ namespace ODataProvider
 			int i; long l; double d; decimal m; DateTime t;
 			switch (dataType)
 			{
-				case ColumnInfo.DATA_TYPE_BOOLEAN: return StringHelper.sh(text, false);
+				case ColumnInfo.DATA_TYPE_BOOLEAN: return StringHelper.ToBool(text, false);
 				case ColumnInfo.DATA_TYPE_INTEGER: case ColumnInfo.DATA_TYPE_SMALLINT: case ColumnInfo.DATA_TYPE_TINYINT:
 					if (int.TryParse(text, NumberStyles.Integer, CultureInfo.InvariantCulture, out i)) return i;
 					break;

@@ -10,7 +10,7 @@ namespace ODataProvider
 		/// <summary>The data access chain of a data connection: the site's lists and their items, over the services of the connection's schema (SOAP, REST).</summary>
 		public static IDataAccess l(SharePointConnection2 connection, DataAccessOptions options)
 		{
-			if (StringHelper.sN(connection.GetConnectionProperty("schema"), "REST")) return new RestDataAccess(connection);
+			if (StringHelper.EqualsIgnoreCase(connection.GetConnectionProperty("schema"), "REST")) return new RestDataAccess(connection);
 			return new SharePointDataAccess(connection, options);
 		}
 	}
@@ -51,7 +51,7 @@ namespace ODataProvider
 			List<TableInfo> tables = new List<TableInfo>();
 			foreach (string[] list in ReadLists())
 			{
-				if (table != null && !StringHelper.sN(table, list[1])) continue;
+				if (table != null && !StringHelper.EqualsIgnoreCase(table, list[1])) continue;
 				// As the table listing (ListTablesProvider) describes a list to the operations: its
 				// internal name, template and default view.
 				System.Collections.Hashtable extra = new System.Collections.Hashtable();
@@ -65,15 +65,15 @@ namespace ODataProvider
 
 		public override TableInfo[] GetViews(string catalog, string schema, string view)
 		{
-			if (view != null && !StringHelper.sN(view, ListsView)) return new TableInfo[0];
+			if (view != null && !StringHelper.EqualsIgnoreCase(view, ListsView)) return new TableInfo[0];
 			return new TableInfo[] { new TableInfo(connection.GetCatalogName(), connection.GetSchemaName(), ListsView, "VIEW", null, "Lists the available lists in SharePoint.", false, null) };
 		}
 
 		public override ColumnInfo[] GetColumns(string catalog, string schema, string table)
 		{
-			string[] operationView = Array.Find(OperationViews, v => StringHelper.sN(table, v[0]));
+			string[] operationView = Array.Find(OperationViews, v => StringHelper.EqualsIgnoreCase(table, v[0]));
 			if (operationView != null) return ViewColumns(operationView[1], operationView[0]);
-			return StringHelper.sN(table, ListsView) ? ListsColumns() : ReadListColumns(table).W();
+			return StringHelper.EqualsIgnoreCase(table, ListsView) ? ListsColumns() : ReadListColumns(table).W();
 		}
 
 		/// <summary>A SELECT on the Lists view or on a list; other statements are not run by this data access.</summary>
@@ -105,8 +105,8 @@ namespace ODataProvider
 			}
 			ColumnInfo[] columns;
 			List<BuilderState> rows;
-			string[] operationView = Array.Find(OperationViews, v => StringHelper.sN(table, v[0]));
-			if (StringHelper.sN(table, ListsView))
+			string[] operationView = Array.Find(OperationViews, v => StringHelper.EqualsIgnoreCase(table, v[0]));
+			if (StringHelper.EqualsIgnoreCase(table, ListsView))
 			{
 				columns = ListsColumns();
 				rows = ListsRows();
@@ -154,11 +154,11 @@ namespace ODataProvider
 		{
 			SqlStatement statement = parsed.GetStatement();
 			string table = ColumnInfoFactory.W(statement.GetTable().GetName());
-			if (StringHelper.sN(table, ListsView) || table.StartsWith("sys_", StringComparison.OrdinalIgnoreCase))
+			if (StringHelper.EqualsIgnoreCase(table, ListsView) || table.StartsWith("sys_", StringComparison.OrdinalIgnoreCase))
 			{
 				throw ErrorFactory2.e("ExecutionException", "The {0} table cannot be changed.", table);
 			}
-			if (StringHelper.sN(table, "Views")) return WriteViews(parsed, parameters);
+			if (StringHelper.EqualsIgnoreCase(table, "Views")) return WriteViews(parsed, parameters);
 			ColumnResolver listColumns = ReadListColumns(table);
 			ColumnInfo[] columns = listColumns.W();
 			ColumnFinder.Refuse(statement.GetCriteria(), columns);
@@ -263,7 +263,7 @@ namespace ODataProvider
 
 		private static ColumnInfo Column(ColumnInfo[] columns, string name)
 		{
-			ColumnInfo found = Array.Find(columns, c => StringHelper.sN(c.GetColumnName(), name));
+			ColumnInfo found = Array.Find(columns, c => StringHelper.EqualsIgnoreCase(c.GetColumnName(), name));
 			if (found == null) throw ErrorFactory2.e("ExecutionException", "The {0} column is not found.", name);
 			return found;
 		}
@@ -408,7 +408,7 @@ namespace ODataProvider
 					picked.AddRange(columns);
 					continue;
 				}
-				ColumnInfo found = Array.Find(columns, c => StringHelper.sN(c.GetColumnName(), column.GetColumnName()));
+				ColumnInfo found = Array.Find(columns, c => StringHelper.EqualsIgnoreCase(c.GetColumnName(), column.GetColumnName()));
 				if (found == null) throw ErrorFactory2.e("ExecutionException", "The {0} column is not found.", column.GetColumnName());
 				picked.Add(!column.HasAlias() ? found : ColumnInfo.CreateFrom(found, picked.Count, found.GetCatalogName(), found.GetSchemaName(), found.GetTableName(), found.GetTableName(),
 					found.GetColumnName(), column.GetAlias(), found.GetDataType(), found.GetBinaryDataType(), found.GetColumnSize(), found.GetPrecision(), found.GetScale(),
@@ -479,7 +479,7 @@ namespace ODataProvider
 				SqlExpression left = WithoutPseudoColumns(and.GetLeft(), columns), right = WithoutPseudoColumns(and.GetRight(), columns);
 				return left == null || right == null ? left ?? right : new SqlCondition(left, SqlLogicalOperator.And, right);
 			}
-			Predicate<SqlExpression> pseudo = side => side is SqlGeneralColumn && Array.Exists(columns, c => StringHelper.sN(c.GetColumnName(), ((SqlColumn)side).GetColumnName()) && (StringHelper.sh(c.GetExtraInfo("IsPseudoColumn"), false) || (c.GetExtraInfo("other:internalcolumnname") ?? "").StartsWith("EvdeFen.")));
+			Predicate<SqlExpression> pseudo = side => side is SqlGeneralColumn && Array.Exists(columns, c => StringHelper.EqualsIgnoreCase(c.GetColumnName(), ((SqlColumn)side).GetColumnName()) && (StringHelper.ToBool(c.GetExtraInfo("IsPseudoColumn"), false) || (c.GetExtraInfo("other:internalcolumnname") ?? "").StartsWith("EvdeFen.")));
 			return criteria is SqlCriteria && (pseudo(((SqlCriteria)criteria).GetLeft()) || pseudo(((SqlCriteria)criteria).GetRight())) ? null : criteria;
 		}
 
@@ -495,7 +495,7 @@ namespace ODataProvider
 
 			protected override SqlColumn Visit(SqlColumn column)
 			{
-				if (column is SqlGeneralColumn && !Array.Exists(columns, c => StringHelper.sN(c.GetColumnName(), column.GetColumnName()))) throw ErrorFactory2.e("ExecutionException", "The {0} column is not found.", column.GetColumnName());
+				if (column is SqlGeneralColumn && !Array.Exists(columns, c => StringHelper.EqualsIgnoreCase(c.GetColumnName(), column.GetColumnName()))) throw ErrorFactory2.e("ExecutionException", "The {0} column is not found.", column.GetColumnName());
 				return base.Visit(column);
 			}
 		}
@@ -682,12 +682,12 @@ namespace ODataProvider
 				extra.Add("internalcolumnname", internalName);
 				extra.Add("other:datasourcedatatype", type);
 				int dataType = DataTypeOf(type);
-				bool isKey = StringHelper.sN(internalName, "ID");
+				bool isKey = StringHelper.EqualsIgnoreCase(internalName, "ID");
 				columns.Y(new ColumnInfo(columns.e(), name, connection.GetCatalogName(), connection.GetSchemaName(), listName, name, dataType, dataType == ColumnInfo.DATA_TYPE_VARCHAR ? 2000 : 0, 0, 0, type,
 					false, false, false, !isKey && field[3] != "True", isKey, isKey, isKey, "", "", extra));
 			}
 			// With PseudoColumns=*=* the list also has the inputs of GetListItems that the SOAP catalog's SYS_TABLECOLUMNS.RSD adds (CAMLQuery, QueryOptions, ViewId).
-			if (StringHelper.sN(connection.GetConnectionProperty("PseudoColumns"), "*=*"))
+			if (StringHelper.EqualsIgnoreCase(connection.GetConnectionProperty("PseudoColumns"), "*=*"))
 			{
 				foreach (Match pseudo in Regex.Matches(SharePointCatalog.ForCatalog("SOAP").GetScript("SYS_TABLECOLUMNS.RSD"), "\"column.ColumnName\" value=\"(\\w+)\".*?\"column.Description\" value=\"([^\"]*)\""))
 				{
@@ -723,12 +723,12 @@ namespace ODataProvider
 			client.SetListName(listName);
 			client.SetQuery(caml);
 			// A pseudo column the WHERE gives by = is an input of the request, as ListQueryOperation sends it: the query (in place of the CAML built), the query options, the view.
-			foreach (ColumnInfo pseudo in Array.FindAll(columns.W(), c => StringHelper.sh(c.GetExtraInfo("IsPseudoColumn"), false)))
+			foreach (ColumnInfo pseudo in Array.FindAll(columns.W(), c => StringHelper.ToBool(c.GetExtraInfo("IsPseudoColumn"), false)))
 			{
 				SqlExpression given = select.GetCriteria() == null ? null : ColumnInfoProvider.G(select.GetCriteria(), pseudo.GetColumnName(), false);
 				if (given == null) continue;
 				string value = Convert.ToString(Evaluate(given, null, parameters), System.Globalization.CultureInfo.InvariantCulture);
-				if (StringHelper.sN(pseudo.GetColumnName(), "CAMLQuery")) client.SetQuery(value);
+				if (StringHelper.EqualsIgnoreCase(pseudo.GetColumnName(), "CAMLQuery")) client.SetQuery(value);
 				else client.Config(pseudo.GetColumnName() + "=" + value);
 			}
 			int pageSize = connection.GetIntProperty("PageSize", 1000);

@@ -17,10 +17,7 @@ namespace ODataProvider
 		}
 
 		/// <summary>The message of an error ("" for none).</summary>
-		public static string GetExceptionMessage(Exception error) { return WL(error); }
-
-		/// <summary>The message of an error ("" for none).</summary>
-		public static string GetMessage(Exception error) { return WL(error); }
+		public static string GetExceptionMessage(Exception error) { return GetMessage(error); }
 
 		/// <summary>The text split at the separator, each part trimmed when asked; empty parts left out.</summary>
 		public static string[] Split(string text, bool trim, char separator)
@@ -36,7 +33,7 @@ namespace ODataProvider
 		}
 
 		/// <summary>A yes/no text (true, yes, on, 1 and their opposites), else the default.</summary>
-		public static bool ParseBool(string text, bool defaultValue) { return sh(text, defaultValue); }
+		public static bool ParseBool(string text, bool defaultValue) { return ToBool(text, defaultValue); }
 	}
 
 	internal static class ValueListReadExtensions

@@ -21,19 +21,19 @@ if(!StringHelper.GD(args.DL("DefaultValue")))writer.Y(row, args.DL("DefaultValue
 if(!StringHelper.GD(args.DL("ColumnType")))writer.a(row, SharePointConnectionBuilder.MapColumnType(args.DL("ColumnType")));
 if(!StringHelper.GD(args.DL("MaxLength"))) {
 // A MaxLength that cannot be parsed falls back to 2000.
-var maxLength=StringHelper.ss(args.DL("MaxLength"),2000);
+var maxLength=StringHelper.ToInt(args.DL("MaxLength"),2000);
 writer.q(row,maxLength);
 }
 if(!StringHelper.GD(args.DL("PrimaryKey"))) {
-var primaryKey=StringHelper.sh(args.DL("PrimaryKey"),false);
+var primaryKey=StringHelper.ToBool(args.DL("PrimaryKey"),false);
 writer.u(row,primaryKey);
 }
 if(!StringHelper.GD(args.DL("ReadOnly"))) {
-var readOnly=StringHelper.sh(args.DL("ReadOnly"),false);
+var readOnly=StringHelper.ToBool(args.DL("ReadOnly"),false);
 writer.W(row,readOnly);
 }
 if(!StringHelper.GD(args.DL("Required"))) {
-var required=StringHelper.sh(args.DL("Required"),false);
+var required=StringHelper.ToBool(args.DL("Required"),false);
 writer.G(row,required);
 }
 // Settings are applied to the row before the write, because the write sends the row as it stands.

@@ -18,7 +18,7 @@ writer.Bg(args.DL("list"));
 writer.Bk(args.DL("name"));
 writer.Bn(args.DL("fields"));
 // A missing or unparsable isdefault is treated as false.
-writer.Bt(StringHelper.sh(args.DL("isdefault"),false));
+writer.Bt(StringHelper.ToBool(args.DL("isdefault"),false));
 writer.BM(args.DL("query"));
 writer.Bo(args.DL("type"));
 try {

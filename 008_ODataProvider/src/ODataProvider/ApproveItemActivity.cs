@@ -34,7 +34,7 @@ if(status.Equals("approved"))writer.i(row, "0");
 else if(status.Equals("rejected"))writer.i(row, "1");
 else if(status.Equals("pending"))writer.i(row, "2");
 // A missing comment becomes an empty string before it is passed on.
-var comments=StringHelper.bW(StringHelper.sB(args.DL("comments"),""));
+var comments=StringHelper.EscapeXml(StringHelper.IfEmpty(args.DL("comments"),""));
 writer.m(row, 2);
 writer.e(row, "_ModerationComments");
 writer.i(row, comments);

@@ -296,7 +296,7 @@ namespace ODataProvider
                     if (this.errors[index] != null)
                     {
                         entry.Add(this.errors[index].a());
-                        entry.Add(StringHelper.WL(this.errors[index]));
+                        entry.Add(StringHelper.GetMessage(this.errors[index]));
                     }
                 }
                 info.F(ConnectionInfo.E, entry);

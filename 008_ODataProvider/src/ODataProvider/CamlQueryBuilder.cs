@@ -311,7 +311,7 @@ namespace ODataProvider
                     builder.vQ(StringHelper.Uo("<{0}><FieldRef Name='{1}'/><Values>", new string[] { operatorName, fieldName }));
                     for (int i = 0; i < values.G(); i++)
                     {
-                        builder.vQ(StringHelper.Uo("<Value Type='{0}'>{1}</Value>", new string[] { valueType, StringHelper.bW(values.Cy(i)) }));
+                        builder.vQ(StringHelper.Uo("<Value Type='{0}'>{1}</Value>", new string[] { valueType, StringHelper.EscapeXml(values.Cy(i)) }));
                     }
                     builder.vQ(StringHelper.Uo("</Values></{0}>", new string[] { operatorName }));
                 }
@@ -320,7 +320,7 @@ namespace ODataProvider
                     for (int i = 0; i < values.G(); i++)
                     {
                         builder.vQ(StringHelper.Uo("<Eq><FieldRef Name='{0}'/>", new string[] { fieldName }));
-                        builder.vQ(StringHelper.Uo("<Value Type='{0}'>{1}</Value></Eq>", new string[] { valueType, StringHelper.bW(values.Cy(i)) }));
+                        builder.vQ(StringHelper.Uo("<Value Type='{0}'>{1}</Value></Eq>", new string[] { valueType, StringHelper.EscapeXml(values.Cy(i)) }));
                         if (i > 0)
                         {
                             builder.AS(0, "<Or>");
@@ -336,11 +336,11 @@ namespace ODataProvider
             {
                 // Without IncludeTimeValue the server compares dates only; StorageTZ marks the
                 // value as being in storage time zone.
-                valueXml = StringHelper.Uo("<Value IncludeTimeValue='TRUE' StorageTZ='TRUE' Type='{0}'>{1}</Value>", new string[] { valueType, StringHelper.bW(values.Cy(0)) });
+                valueXml = StringHelper.Uo("<Value IncludeTimeValue='TRUE' StorageTZ='TRUE' Type='{0}'>{1}</Value>", new string[] { valueType, StringHelper.EscapeXml(values.Cy(0)) });
             }
             else
             {
-                valueXml = StringHelper.Uo("<Value Type='{0}'>{1}</Value>", new string[] { valueType, StringHelper.bW(values.Cy(0)) });
+                valueXml = StringHelper.Uo("<Value Type='{0}'>{1}</Value>", new string[] { valueType, StringHelper.EscapeXml(values.Cy(0)) });
             }
 
             // Lookup, user and taxonomy id columns compare by the referenced item's numeric id
@@ -380,7 +380,7 @@ namespace ODataProvider
                 string[] pseudoColumns = ConfigAccess.v.GetConfigAsStringArray(DbOptions.PseudoColumns, new string[0]);
                 foreach (string pseudoColumn in pseudoColumns)
                 {
-                    if (StringHelper.sN(columnName, pseudoColumn))
+                    if (StringHelper.EqualsIgnoreCase(columnName, pseudoColumn))
                     {
                         return null;
                     }
@@ -393,7 +393,7 @@ namespace ODataProvider
                     throw ErrorMessages.CreateError("SharePointException", "The {0} column is not found.", new string[] { columnName });
                 }
                 ColumnInfo info = columns.h(columnName);
-                columnName = StringHelper.sB(info.GetExtraInfo("internalcolumnname"), columnName);
+                columnName = StringHelper.IfEmpty(info.GetExtraInfo("internalcolumnname"), columnName);
                 string dataType = info.GetExtraInfo("other:datasourcedatatype");
                 string valueType = StringHelper.GD(dataType) ? "text" : dataType.ToLower();
 

@@ -46,11 +46,11 @@ namespace ODataProvider
                 {
                     if (criteria.GetOperator() == ComparisonType.EQUAL)
                     {
-                        if (criteria.GetRight() is SqlGeneralColumn && StringHelper.sN(criteria.GetResolvedRightName(), "id"))
+                        if (criteria.GetRight() is SqlGeneralColumn && StringHelper.EqualsIgnoreCase(criteria.GetResolvedRightName(), "id"))
                         {
                             return true;
                         }
-                        if (criteria.GetLeft() is SqlGeneralColumn && StringHelper.sN(criteria.GetResolvedLeftName(), "id"))
+                        if (criteria.GetLeft() is SqlGeneralColumn && StringHelper.EqualsIgnoreCase(criteria.GetResolvedLeftName(), "id"))
                         {
                             return true;
                         }
@@ -78,7 +78,7 @@ namespace ODataProvider
                             ColumnInfo info = columns.X(column.GetColumnName(), column.GetAlias());
                             // Columns the server marks as not filterable, and lookup id columns,
                             // are kept out of the server query and filtered locally.
-                            if (info != null && (!StringHelper.sh(info.GetExtraInfo("Filterable"), true) || StringHelper.sN("Lookup_Id", info.GetExtraInfo("other:datasourcedatatype"))))
+                            if (info != null && (!StringHelper.ToBool(info.GetExtraInfo("Filterable"), true) || StringHelper.EqualsIgnoreCase("Lookup_Id", info.GetExtraInfo("other:datasourcedatatype"))))
                             {
                                 i(expression);
                                 return false;

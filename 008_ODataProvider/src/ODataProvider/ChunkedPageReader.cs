@@ -126,8 +126,8 @@ internal class ChunkedPageReader : ILinkSink, IParallelPageSource {
 		if (jobs != null) {
 			// PageBufferSize defaults to 50. ParallelLevel falls back to the connection's database
 			// option, and then to 2.
-			pageBufferSize = StringHelper.ss(R.GetConnectionProperty("PageBufferSize"), 50);
-			var n = StringHelper.ss(R.GetConnectionProperty("ParallelLevel"), R.GetDbOptionIntOr(DbOptions.ParallelLevel, 2));
+			pageBufferSize = StringHelper.ToInt(R.GetConnectionProperty("PageBufferSize"), 50);
+			var n = StringHelper.ToInt(R.GetConnectionProperty("ParallelLevel"), R.GetDbOptionIntOr(DbOptions.ParallelLevel, 2));
 			var s = 2;
 			var r2 = (BatchManager)q.DD("statestore");
 			var r3 = C.GetQuery().GetSelect();

@@ -184,7 +184,7 @@ namespace ODataProvider
 									HandleExpression(columns, criteria.GetLeft());
 									// For the PREDICT TRUE operator the right operand is not
 									// collected.
-									if (!StringHelper.sN("PREDICT TRUE", criteria.GetCustomOp()))
+									if (!StringHelper.EqualsIgnoreCase("PREDICT TRUE", criteria.GetCustomOp()))
 									{
 										HandleExpression(columns, criteria.GetRight());
 									}

@@ -615,7 +615,7 @@ namespace ODataProvider
 			}
 			if (pathMode == PathModeWildcard && str.IndexOf('@') > 0)
 			{
-				str = StringHelper.jk(str, "@", this.separator + "");
+				str = StringHelper.Replace(str, "@", this.separator + "");
 			}
 			return SanitizePath(str, this.separator);
 		}

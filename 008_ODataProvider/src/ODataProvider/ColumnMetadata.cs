@@ -220,16 +220,16 @@ internal class ColumnMetadata {
     this.Reference = column.GetReference();
     this.SchemaNamespace = column.GetExtraInfo("other:schemanamespace");
     this.TableName = column.GetTableName();
-    this.IsEnumeration = StringHelper.sh(column.GetExtraInfo("other:isenumeration"), false);
+    this.IsEnumeration = StringHelper.ToBool(column.GetExtraInfo("other:isenumeration"), false);
     this.IsKey = column.GetIsKey();
     this.IsNullable = column.GetIsNullable();
-    this.IsInternalKey = StringHelper.sh(column.GetExtraInfo("other:internalkey"), false);
+    this.IsInternalKey = StringHelper.ToBool(column.GetExtraInfo("other:internalkey"), false);
     this.IsReadonly = column.GetIsReadonly();
-    this.IsNavigation = StringHelper.sh(column.GetExtraInfo("other:isnavigation"), false);
-    this.IsCollection = StringHelper.sh(column.GetExtraInfo("other:iscollection"), false);
+    this.IsNavigation = StringHelper.ToBool(column.GetExtraInfo("other:isnavigation"), false);
+    this.IsCollection = StringHelper.ToBool(column.GetExtraInfo("other:iscollection"), false);
     // These two keys have no "other:" prefix, unlike the other flags.
-    this.IsRequired = StringHelper.sh(column.GetExtraInfo("required"), false);
-    this.IsPseudoColumn = StringHelper.sh(column.GetExtraInfo("ispseudocolumn"), false);
+    this.IsRequired = StringHelper.ToBool(column.GetExtraInfo("required"), false);
+    this.IsPseudoColumn = StringHelper.ToBool(column.GetExtraInfo("ispseudocolumn"), false);
   }
 
   /**

@@ -74,7 +74,7 @@ namespace ODataProvider
                 // The cache key combines the resolved table's full name with the column name, e.g.
                 // "Tasks[Title]", so each source column is normalized once and always gets the
                 // same result.
-                var text2 = StringHelper.GO(resolvedTable.GetFullName() + "[" + text + "]");
+                var text2 = StringHelper.ToLowerCase(resolvedTable.GetFullName() + "[" + text + "]");
                 flag = !cache.ContainsKey(text2);
                 string text3;
                 if (!flag)
@@ -218,18 +218,18 @@ namespace ODataProvider
             {
                 // A conflict counts only for cache entries from the same table: a key starting
                 // with "<table>[" whose stored value equals the candidate name.
-                string text = StringHelper.GO(table.GetFullName() + "[");
+                string text = StringHelper.ToLowerCase(table.GetFullName() + "[");
                 KeyEnumerator enumerator = cache.b();
                 while (enumerator.Dn())
                 {
                     string text2 = (string)enumerator.DS();
                     string current = cache.e(text2);
-                    var sameName = StringHelper.sN(normalized, current);
+                    var sameName = StringHelper.EqualsIgnoreCase(normalized, current);
                     flag = !sameName || !(text2.Length > text.Length);
                     if (!flag)
                     {
                         var text3 = TextHelper.Substring(text2, 0, text.Length);
-                        flag = !StringHelper.sN(text, text3);
+                        flag = !StringHelper.EqualsIgnoreCase(text, text3);
                         if (!flag)
                         {
                             return true;

@@ -94,7 +94,7 @@ namespace ODataProvider
 				bool keep = includeAll || !column.GetIsHidden();
 				for (int i = 0; !keep && i < named.Length; i++)
 				{
-					keep = named[i] == "*" || StringHelper.sN(named[i], column.GetColumnName()) || StringHelper.sN(named[i], tableName + "." + column.GetColumnName());
+					keep = named[i] == "*" || StringHelper.EqualsIgnoreCase(named[i], column.GetColumnName()) || StringHelper.EqualsIgnoreCase(named[i], tableName + "." + column.GetColumnName());
 				}
 				if (keep) result.Add(column);
 			}
@@ -105,9 +105,9 @@ namespace ODataProvider
 
 		protected internal override string GetFieldValue(ColumnInfo item, string propertyName)
 		{
-			if (StringHelper.sN(propertyName, "CatalogName")) return item.GetCatalogName();
-			if (StringHelper.sN(propertyName, "SchemaName")) return item.GetSchemaName();
-			if (StringHelper.sN(propertyName, "TableName")) return item.GetTableName();
+			if (StringHelper.EqualsIgnoreCase(propertyName, "CatalogName")) return item.GetCatalogName();
+			if (StringHelper.EqualsIgnoreCase(propertyName, "SchemaName")) return item.GetSchemaName();
+			if (StringHelper.EqualsIgnoreCase(propertyName, "TableName")) return item.GetTableName();
 			return item.GetColumnName();
 		}
 

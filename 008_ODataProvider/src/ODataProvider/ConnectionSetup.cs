@@ -32,7 +32,7 @@ namespace ODataProvider {
       }
       if (!StringHelper.GD(conn.GetConnectionProperty("usesso"))) {
         properties.AI("usesso", conn.GetConnectionProperty("usesso"));
-        useSso = StringHelper.sh(conn.GetConnectionProperty("usesso"), false);
+        useSso = StringHelper.ToBool(conn.GetConnectionProperty("usesso"), false);
       }
       if (!StringHelper.GD(conn.GetConnectionProperty("authscheme"))) {
         authScheme = conn.GetConnectionProperty("authscheme").ToUpper();
@@ -241,7 +241,7 @@ namespace ODataProvider {
       connection.SetConnectionProperty("_subsite", BatchOperation.GetParentPath(library));
       this.copyCompleted = false;
       BuilderState request = SessionFactory.CreateSession();
-      this.returnId = StringHelper.sh(args.GetVariable("ReturnID"),false);
+      this.returnId = StringHelper.ToBool(args.GetVariable("ReturnID"),false);
       int metadataCount = args.GetVariableIndex("MetadataName");
       if (this.returnId) {
         request.AI("ReturnID", "True");
@@ -377,7 +377,7 @@ namespace ODataProvider {
       }
       if (sqlQueryStatement != null) {
         executed = true;
-        bool useDisplayNames = StringHelper.sh(this.Connection.GetConnectionProperty("UseDisplayNames"), false);
+        bool useDisplayNames = StringHelper.ToBool(this.Connection.GetConnectionProperty("UseDisplayNames"), false);
         string tempTable = "";
         tempTable = sqlQueryStatement.GetTableName();
         if (tempTable.Equals("")) {
@@ -642,7 +642,7 @@ namespace ODataProvider {
       if (StringHelper.GD(value)) {
         array = new string[0];
       } else {
-        if (!StringHelper.GT(value).StartsWith("<VALUES>")) {
+        if (!StringHelper.ToUpperCase(value).StartsWith("<VALUES>")) {
           array = new string[]
           {
             value
@@ -834,7 +834,7 @@ namespace ODataProvider {
       column.Type = row.Dk("type");
       column.Name = row.Dk("name");
       column.DisplayName = row.Dk("displayname");
-      column.IsRequired = StringHelper.sh(row.Dk("isrequired"), false);
+      column.IsRequired = StringHelper.ToBool(row.Dk("isrequired"), false);
       column.Description = "An automatically generated column representing the " + column.DisplayName + " field in SharePoint.";
       this.columns.Add(column);
     }

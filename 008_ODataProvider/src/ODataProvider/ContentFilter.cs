@@ -49,7 +49,7 @@ using ODataProvider;
 			if (ruleKeys != null && ruleKeys.Contains(b))
 			{
 				e = ruleList.K(ruleKeys.IndexOf(b));
-				if (StringHelper.sN(e.O(), "CONTAINS"))
+				if (StringHelper.EqualsIgnoreCase(e.O(), "CONTAINS"))
 				{
 					if (c.IndexOf(e.F()) > -1)
 					{

@@ -49,7 +49,7 @@ namespace ODataProvider
 
                 // When the two base paths differ, the document is staged through a local temp
                 // file. When they match, a single batch call takes both the source and the target.
-                if (!StringHelper.sN(source.q, target.q))
+                if (!StringHelper.EqualsIgnoreCase(source.q, target.q))
                 {
                     // A fresh GUID in the file name keeps concurrent copies from sharing a temp
                     // file.
@@ -83,8 +83,8 @@ namespace ODataProvider
                 args.LD("result", "true");
 
                 // Both checks must pass: ReturnID must be non-empty and must equal "true" by
-                // StringHelper.sN. Otherwise no item fields or ID are returned.
-                if (!StringHelper.GD(args.DL("ReturnID")) && StringHelper.sN(args.DL("ReturnID"), "true"))
+                // StringHelper.EqualsIgnoreCase. Otherwise no item fields or ID are returned.
+                if (!StringHelper.GD(args.DL("ReturnID")) && StringHelper.EqualsIgnoreCase(args.DL("ReturnID"), "true"))
                 {
                     BuilderState parser = SharePointConnectionBuilder.RunRequest(context, batch.JP("TransferredData"));
                     string[] dataKeys = parser.Dw();
@@ -92,7 +92,7 @@ namespace ODataProvider
                     {
                         // Every returned key is output under its own name. The document_name value
                         // is additionally exposed as FileRef.
-                        if (StringHelper.sN("document_name", key))
+                        if (StringHelper.EqualsIgnoreCase("document_name", key))
                         {
                             args.LD("FileRef", parser.Dk(key));
                         }

@@ -5,7 +5,7 @@ namespace ODataProvider{
 	{
 		protected internal override bool ValidateColumn(SqlColumn b)
 		{
-			bool isCountFormula = b is SqlFormulaColumn && StringHelper.sN("count", b.GetColumnName());
+			bool isCountFormula = b is SqlFormulaColumn && StringHelper.EqualsIgnoreCase("count", b.GetColumnName());
 			if (isCountFormula)
 			{
 				return false;

@@ -85,7 +85,7 @@ namespace ODataProvider
 		}
 
 		/// <summary>Whether the text means true ("true", "1", "yes", "on"; case ignored).</summary>
-		public static bool e(string text) { return StringHelper.sh(text, false); }
+		public static bool e(string text) { return StringHelper.ToBool(text, false); }
 
 		/// <summary>The text as a whole number (an error when it is none).</summary>
 		public static int c(string text) { return int.Parse(text.Trim(), System.Globalization.CultureInfo.InvariantCulture); }

@@ -37,9 +37,9 @@ namespace ODataProvider {
                     // These four server messages mean the record was not there; they become a
                     // ConnectorFaultException carrying the message, and any other failure is
                     // rethrown unchanged.
-                    flag = !StringHelper.WL(ex).Contains("Resource not found for the segment") && !StringHelper.WL(ex).Contains("The specified entity does not exist.") && !StringHelper.WL(ex).Contains("Resource could not be discovered.") && !StringHelper.WL(ex).Contains("Id is malformed.");
+                    flag = !StringHelper.GetMessage(ex).Contains("Resource not found for the segment") && !StringHelper.GetMessage(ex).Contains("The specified entity does not exist.") && !StringHelper.GetMessage(ex).Contains("Resource could not be discovered.") && !StringHelper.GetMessage(ex).Contains("Id is malformed.");
                     if (!flag) {
-                        throw new ConnectorFaultException(StringHelper.WL(ex));
+                        throw new ConnectorFaultException(StringHelper.GetMessage(ex));
                     } else {
                         throw ex;
                     }

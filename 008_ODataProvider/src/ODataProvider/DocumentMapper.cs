@@ -33,7 +33,7 @@ if(!ar){
 				if(ar){
 					ad.Y(af.W());
 					string ag = StringHelper.sL(ad.x(), true);
-					ar = StringHelper.sN(af.O(), "CONTAINS");
+					ar = StringHelper.EqualsIgnoreCase(af.O(), "CONTAINS");
 					if(ar){
 						ar = ag.Contains(af.F());
 						if(ar){
@@ -107,7 +107,7 @@ if(!ar){
 						if(ar){
 							ak.SetStringValue(af.W());
 							string ag = StringHelper.sL(ak.GetStringJq(), true);
-							ar = StringHelper.sN(af.O(), "CONTAINS");
+							ar = StringHelper.EqualsIgnoreCase(af.O(), "CONTAINS");
 							if(ar){
 								ar = ag.Contains(af.F());
 								if(ar){
@@ -889,7 +889,7 @@ public virtual void MoveTo(string d){
 	((MetadataReader)Reader).SetStringValue(d);
 }
 public virtual bool TestXPath(string d){
-	bool g = StringHelper.sh(((MetadataReader)Reader).ConvertValue("HasXPath=" + d), false);
+	bool g = StringHelper.ToBool(((MetadataReader)Reader).ConvertValue("HasXPath=" + d), false);
 	return g;
 }
 public virtual string GetRootName(){

@@ -38,7 +38,7 @@ namespace ODataProvider
             BuilderState d = SessionFactory.CreateSession();
             int e = a.GetVariableIndex("MetadataName");
             int g = a.GetVariableIndex("MetadataValue");
-            returnId = StringHelper.sh(a.GetVariable("ReturnID"), false);
+            returnId = StringHelper.ToBool(a.GetVariable("ReturnID"), false);
             string i;
             string j;
             StringDictionary<string, string> k;

@@ -160,24 +160,24 @@ namespace ODataProvider
         }
         public static string UnifyEdmTypes(string first, string second)
         {
-            if (ODataProvider.StringHelper.sN(first, "Edm.Double") || ODataProvider.StringHelper.sN(second, "Edm.Double"))
+            if (ODataProvider.StringHelper.EqualsIgnoreCase(first, "Edm.Double") || ODataProvider.StringHelper.EqualsIgnoreCase(second, "Edm.Double"))
                 return "Edm.Double";
 
-            if (ODataProvider.StringHelper.sN(first, "Edm.Decimal") || ODataProvider.StringHelper.sN(second, "Edm.Decimal"))
+            if (ODataProvider.StringHelper.EqualsIgnoreCase(first, "Edm.Decimal") || ODataProvider.StringHelper.EqualsIgnoreCase(second, "Edm.Decimal"))
                 return "Edm.Decimal";
 
-            if (ODataProvider.StringHelper.sN(first, "Edm.Int64") || ODataProvider.StringHelper.sN(second, "Edm.Int64"))
+            if (ODataProvider.StringHelper.EqualsIgnoreCase(first, "Edm.Int64") || ODataProvider.StringHelper.EqualsIgnoreCase(second, "Edm.Int64"))
                 return "Edm.Int64";
 
-            if (ODataProvider.StringHelper.sN(first, "Edm.Int32") || ODataProvider.StringHelper.sN(second, "Edm.Int32"))
+            if (ODataProvider.StringHelper.EqualsIgnoreCase(first, "Edm.Int32") || ODataProvider.StringHelper.EqualsIgnoreCase(second, "Edm.Int32"))
                 return "Edm.Int32";
 
-            if (ODataProvider.StringHelper.sN(first, "Edm.Int16") || ODataProvider.StringHelper.sN(second, "Edm.Int16"))
+            if (ODataProvider.StringHelper.EqualsIgnoreCase(first, "Edm.Int16") || ODataProvider.StringHelper.EqualsIgnoreCase(second, "Edm.Int16"))
                 return "Edm.Int16";
-            if (ODataProvider.StringHelper.sN(first, "Edm.SByte") || ODataProvider.StringHelper.sN(second, "Edm.SByte"))
+            if (ODataProvider.StringHelper.EqualsIgnoreCase(first, "Edm.SByte") || ODataProvider.StringHelper.EqualsIgnoreCase(second, "Edm.SByte"))
                 return "Edm.SByte";
 
-            if (ODataProvider.StringHelper.sN(first, "Edm.Byte") || ODataProvider.StringHelper.sN(second, "Edm.Byte"))
+            if (ODataProvider.StringHelper.EqualsIgnoreCase(first, "Edm.Byte") || ODataProvider.StringHelper.EqualsIgnoreCase(second, "Edm.Byte"))
                 return "Edm.Byte";
 
             return first;

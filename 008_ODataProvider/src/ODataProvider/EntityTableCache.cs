@@ -63,7 +63,7 @@ namespace ODataProvider {
 
     protected internal override void SaveColumnMetadata(ColumnMetadata column) {
       // For the Files table, any non-key column is marked as not supporting ORDER BY.
-      if (StringHelper.sN("Files", column.TableName) && !column.IsKey) {
+      if (StringHelper.EqualsIgnoreCase("Files", column.TableName) && !column.IsKey) {
         Context.LD("other:supportsorderby", "false");
       }
       base.SaveColumnMetadata(column);
@@ -71,7 +71,7 @@ namespace ODataProvider {
 
     protected internal override void AddColumns(QueryNode node, CommandArguments args, string tableName, TableSchema schema, MetadataCache cache, ColumnInfo3 entity, string prefix) {
       foreach (SortInfo column in schema.Columns) {
-        if (StringHelper.sN(column.SortKey, "Id")) {
+        if (StringHelper.EqualsIgnoreCase(column.SortKey, "Id")) {
           column.IsHidden = true;
         }
       }

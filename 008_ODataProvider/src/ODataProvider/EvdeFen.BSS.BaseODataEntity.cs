@@ -104,7 +104,7 @@ namespace ODataProvider {
                 string[] pairs = StringHelper.Uw(query, '&');
                 for (int i = 0; i < pairs.Length; i++){
                     string[] pair = StringHelper.Uw(pairs[i], '=');
-                    string version = StringHelper.sB(this.context.GetVersion(), "1.0");
+                    string version = StringHelper.IfEmpty(this.context.GetVersion(), "1.0");
                     if ((version.Equals("1.0")&&pair[0].Equals("oauth_verifier"))||(version.Equals("2.0")&&pair[0].Equals("code"))){
                         try {
                             string verifier = StringHelper.GN(pair[1]);
@@ -140,7 +140,7 @@ namespace ODataProvider {
         private string ExtractAccessToken(string request){
             int queryStart = request.IndexOf('?');
             string accessToken = "";
-            string version = StringHelper.sB(this.context.GetVersion(), "1.0");
+            string version = StringHelper.IfEmpty(this.context.GetVersion(), "1.0");
             if (version.Equals("2.0")){
                 if (queryStart > 0){
                     bool encoded = request.IndexOf("&melmetro=true") > -1;
@@ -167,7 +167,7 @@ namespace ODataProvider {
 
                         if (pair[0].Equals("expires_in")){
                             try {
-                                this.context.SetTokenExpiresIn(StringHelper.ss(StringHelper.GN(pair[1]), -1));
+                                this.context.SetTokenExpiresIn(StringHelper.ToInt(StringHelper.GN(pair[1]), -1));
                             } catch (System.Exception){}
                         }
                     }

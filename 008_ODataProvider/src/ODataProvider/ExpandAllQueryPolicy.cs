@@ -7,11 +7,11 @@ namespace ODataProvider{
 
 		public override void BuildQuery(SqlQueryStatement c)
 		{
-    if (!(StringHelper.ss(tableInfo.GetExtraInfo("other:itemcount"), 0) < 4950))
+    if (!(StringHelper.ToInt(tableInfo.GetExtraInfo("other:itemcount"), 0) < 4950))
      {
       return;
      }
-    if (StringHelper.sh(tableInfo.GetExtraInfo("other:islist"), false) || StringHelper.sN("Lists", tableInfo.GetTableName()))
+    if (StringHelper.ToBool(tableInfo.GetExtraInfo("other:islist"), false) || StringHelper.EqualsIgnoreCase("Lists", tableInfo.GetTableName()))
      {
       ExpandOption = "ExpandAll";
      }

@@ -32,7 +32,7 @@ namespace ODataProvider{
 				}
 				catch (Exception ex)
 				{
-					throw new CompileException("500", StringHelper.WL(ex));
+					throw new CompileException("500", StringHelper.GetMessage(ex));
 				}
 			}
 

@@ -85,7 +85,7 @@ internal class GetRoleDefinitionBindings : ConnectionCommandBase,IParseListener 
       value = entry.propertyValues.vS(i);
       // BasePermissions arrives as a nested entry whose High and Low parts are split into the two
       // permission outputs.
-      if (StringHelper.sN("BasePermissions",key)) {
+      if (StringHelper.EqualsIgnoreCase("BasePermissions",key)) {
         ParsedEntry mBase;
         mBase = (ParsedEntry)value;
         for (int j=0;j<mBase.propertyNames.F();j++) {
@@ -93,17 +93,17 @@ internal class GetRoleDefinitionBindings : ConnectionCommandBase,IParseListener 
           string bvalue;
           bkey = (string)mBase.propertyNames.vS(j);
           bvalue = (string)mBase.propertyValues.vS(j);
-          if (StringHelper.sN("High",bkey)) {
+          if (StringHelper.EqualsIgnoreCase("High",bkey)) {
             context.LD("PermissionHigh",bvalue);
-          } else if (StringHelper.sN("Low",bkey)) {
+          } else if (StringHelper.EqualsIgnoreCase("Low",bkey)) {
             context.LD("PermissionLow",bvalue);
           }
         }
-      } else if (StringHelper.sN("id",key)) {
+      } else if (StringHelper.EqualsIgnoreCase("id",key)) {
         context.LD("id",(string)value);
-      } else if (StringHelper.sN("name",key)) {
+      } else if (StringHelper.EqualsIgnoreCase("name",key)) {
         context.LD("name",(string)value);
-      } else if (StringHelper.sN("description",key)) {
+      } else if (StringHelper.EqualsIgnoreCase("description",key)) {
         context.LD("description",(string)value);
       }
     }

@@ -20,8 +20,8 @@ internal class HttpRequestHelper {
 		url=TextHelper.Substring(url,0,TextHelper.Substring(url,9).IndexOf('/')+9);
 		}
 		request.qd("UserAgent=EvdeFen Data Provider Engine - www.provider-engine.example - Accepts: gzip");
-		request.qb(StringHelper.bW(user));
-		request.d(StringHelper.bW(password));
+		request.qb(StringHelper.EscapeXml(user));
+		request.d(StringHelper.EscapeXml(password));
 		request.q(url);
 		request.b(0);
 		if(!StringHelper.GD(domain))
@@ -62,7 +62,7 @@ internal class HttpRequestHelper {
 		request.m(settings.Dk("proxy_server"));
 		if(!StringHelper.GD(settings.Dk("proxy_port")))
 		{
-		request.W(StringHelper.ss(settings.Dk("proxy_port"),80));
+		request.W(StringHelper.ToInt(settings.Dk("proxy_port"),80));
 		}
 		if(!StringHelper.GD(settings.Dk("proxy_user")))
 		{
@@ -140,7 +140,7 @@ internal class HttpRequestHelper {
 		}
 		else
 		{
-		if(!StringHelper.GD(settings.Dk("proxy_auto"))&&StringHelper.sh(settings.Dk("proxy_auto"),true))
+		if(!StringHelper.GD(settings.Dk("proxy_auto"))&&StringHelper.ToBool(settings.Dk("proxy_auto"),true))
 		{
 		request.qd("RaiseProxyReadErrors=false");
 		request.a(true);
@@ -379,7 +379,7 @@ internal class HttpPostCommand:CertificateFilter, ConnectionCommandBase {
 	protected override void ProcessRequest(CommandArguments args)
 	{
 		string method=args.DL("method");
-		if(StringHelper.sr(method,"POST")&&StringHelper.b())
+		if(StringHelper.EqualsIgnoreCase(method,"POST")&&StringHelper.b())
 		{
 		StringHelper.UL(args,null);
 		}
@@ -404,7 +404,7 @@ internal class HttpPostCommand:CertificateFilter, ConnectionCommandBase {
 		{
 		throw new ClientException("Mismatch between the paramname and paramvalue parameters.");
 		}
-		bool formData=StringHelper.sN(args.DL("formencoding"),"FORMDATA");
+		bool formData=StringHelper.EqualsIgnoreCase(args.DL("formencoding"),"FORMDATA");
 		if(formData)
 		{
 		connection.lt("MULTIPARTFORMDATA");
@@ -450,7 +450,7 @@ internal class HttpPostCommand:CertificateFilter, ConnectionCommandBase {
 		}
 		else
 		{
-		body.vQ(StringHelper.GI(value));
+		body.vQ(StringHelper.UrlEncode(value));
 		}
 		}
 		index++;
@@ -471,7 +471,7 @@ internal class HttpPostCommand:CertificateFilter, ConnectionCommandBase {
 		{
 		if(StringHelper.GD(contentType))
 		{
-		if(StringHelper.sr(method,"POST"))
+		if(StringHelper.EqualsIgnoreCase(method,"POST"))
 		{
 		contentType="application/x-www-form-urlencoded";
 		}
@@ -488,7 +488,7 @@ internal class HttpPostCommand:CertificateFilter, ConnectionCommandBase {
 		}
 		else
 		{
-		body.vQ(StringHelper.GI(postData));
+		body.vQ(StringHelper.UrlEncode(postData));
 		}
 		}
 		else
@@ -530,7 +530,7 @@ internal class HttpPostCommand:CertificateFilter, ConnectionCommandBase {
 	}
 	private static string GetContentType(string path)
 	{
-		string extension=StringHelper.Gs(StringHelper.sB(StringHelper.h(path),""));
+		string extension=StringHelper.ToLowerCase(StringHelper.IfEmpty(StringHelper.h(path),""));
 		string contentType;
 		if(extension.Equals(".txt"))
 		{

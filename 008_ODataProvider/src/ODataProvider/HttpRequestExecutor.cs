@@ -27,7 +27,7 @@ namespace ODataProvider{
 			bool flag = error != null;
 			if (flag)
 			{
-				throw new CompileException("ExecuteRequest", StringHelper.WL(error));
+				throw new CompileException("ExecuteRequest", StringHelper.GetMessage(error));
 			}
 
 			reader.FinishRow();
@@ -42,7 +42,7 @@ namespace ODataProvider{
 		private void CreateHandler(CommandArguments a, string b)
 		{
 			string text = a.DL("OAuthAccessToken");
-			bool flag = !StringHelper.GD(text) || StringHelper.sh(a.DL("UseSSO"), false);
+			bool flag = !StringHelper.GD(text) || StringHelper.ToBool(a.DL("UseSSO"), false);
 			if (flag)
 			{
 				this.context = a;
@@ -101,7 +101,7 @@ namespace ODataProvider{
 
 		public void OnHeader(string a, string b)
 		{
-			bool flag = StringHelper.sN(a, "content-type");
+			bool flag = StringHelper.EqualsIgnoreCase(a, "content-type");
 			if (flag)
 			{
 				this.reader.SetExpectedRoot(b);

@@ -239,19 +239,19 @@ namespace ODataProvider {
     void ConfigureAuthentication(HttpRequest req)
     {
       if (!StringHelper.GD(req.O())) {
-        if (StringHelper.sN(req.O(), "basic")) {
+        if (StringHelper.EqualsIgnoreCase(req.O(), "basic")) {
           connection.I(0);
         }
-        else if (StringHelper.sN(req.O(), "digest")) {
+        else if (StringHelper.EqualsIgnoreCase(req.O(), "digest")) {
           connection.I(1);
         }
-        else if (StringHelper.sN(req.O(), "none")) {
+        else if (StringHelper.EqualsIgnoreCase(req.O(), "none")) {
           connection.I(3);
         }
-        else if (StringHelper.sN(req.O(), "ntlm")) {
+        else if (StringHelper.EqualsIgnoreCase(req.O(), "ntlm")) {
           connection.I(4);
         }
-        else if (StringHelper.sN(req.O(), "negotiate")) {
+        else if (StringHelper.EqualsIgnoreCase(req.O(), "negotiate")) {
           connection.I(5);
 
           if (!StringHelper.GD(req.Mx())) connection.xn("KerberosKDC=" + req.Mx());
@@ -354,22 +354,22 @@ namespace ODataProvider {
 
         if (!StringHelper.GD(req.ee()))
         {
-          if (StringHelper.sN(req.ee(), "basic")) {
+          if (StringHelper.EqualsIgnoreCase(req.ee(), "basic")) {
             connection.xx(0);
           }
-          else if (StringHelper.sN(req.ee(), "digest")) {
+          else if (StringHelper.EqualsIgnoreCase(req.ee(), "digest")) {
             connection.xx(1);
           }
-          else if (StringHelper.sN(req.ee(), "proprietary")) {
+          else if (StringHelper.EqualsIgnoreCase(req.ee(), "proprietary")) {
             connection.xx(2);
           }
-          else if (StringHelper.sN(req.ee(), "none")) {
+          else if (StringHelper.EqualsIgnoreCase(req.ee(), "none")) {
             connection.xx(3);
           }
-          else if (StringHelper.sN(req.ee(), "ntlm")) {
+          else if (StringHelper.EqualsIgnoreCase(req.ee(), "ntlm")) {
             connection.xx(4);
           }
-          else if (StringHelper.sN(req.ee(), "negotiate")) {
+          else if (StringHelper.EqualsIgnoreCase(req.ee(), "negotiate")) {
             connection.xx(5);
           }
         }
@@ -378,16 +378,16 @@ namespace ODataProvider {
         if (!StringHelper.GD(req.eO())) connection.xE(req.eO());
 
         if (!StringHelper.GD(req.ep())) connection.xn("ProxyAuthorization=" + req.ep());
-        if (StringHelper.sN(req.ew(), "auto")) {
+        if (StringHelper.EqualsIgnoreCase(req.ew(), "auto")) {
           connection.xL(0);
         }
-        else if (StringHelper.sN(req.ew(), "always")) {
+        else if (StringHelper.EqualsIgnoreCase(req.ew(), "always")) {
           connection.xL(1);
         }
-        else if (StringHelper.sN(req.ew(), "never")) {
+        else if (StringHelper.EqualsIgnoreCase(req.ew(), "never")) {
           connection.xL(2);
         }
-        else if (StringHelper.sN(req.ew(), "tunnel")) {
+        else if (StringHelper.EqualsIgnoreCase(req.ew(), "tunnel")) {
           connection.xL(3);
         }
 
@@ -410,16 +410,16 @@ namespace ODataProvider {
                 connection.n(req.Mw());
                 connection.J(req.MG());
             }
-            if (StringHelper.sN( req.MA(), "none")) {
+            if (StringHelper.EqualsIgnoreCase( req.MA(), "none")) {
               connection.D(0);
             }
-            else if (StringHelper.sN( req.MA(), "tunnel")) {
+            else if (StringHelper.EqualsIgnoreCase( req.MA(), "tunnel")) {
               connection.D(1);
             }
-            else if (StringHelper.sN( req.MA(), "socks4")) {
+            else if (StringHelper.EqualsIgnoreCase( req.MA(), "socks4")) {
               connection.D(2);
             }
-            else if (StringHelper.sN( req.MA(), "socks5")) {
+            else if (StringHelper.EqualsIgnoreCase( req.MA(), "socks5")) {
               connection.D(3);
             }
         }
@@ -468,7 +468,7 @@ namespace ODataProvider {
                     loaded = true;
                 } catch (Exception ex) {
                     if (!StringHelper.GD(request.MY())) {
-                      Logger.V(request.MY()).a(4, "SSLServerCert File: " + StringHelper.WL(ex));
+                      Logger.V(request.MY()).a(4, "SSLServerCert File: " + StringHelper.GetMessage(ex));
                     }
                 }
             }
@@ -478,7 +478,7 @@ namespace ODataProvider {
                   connection.E(9, StringHelper.F(req.ec(), false), "", "*");
               } catch (Exception ex) {
                   if (!StringHelper.GD(request.MY())) {
-                    Logger.V(request.MY()).a(4, "SSLServerCert Encoded: " + StringHelper.WL(ex));
+                    Logger.V(request.MY()).a(4, "SSLServerCert Encoded: " + StringHelper.GetMessage(ex));
                   }
               }
             }
@@ -488,7 +488,7 @@ namespace ODataProvider {
             }
             catch (Exception ex) {
                 if (!StringHelper.GD(request.MY())) {
-                    Logger.V(request.MY()).a(4, "SSLServerCACert: " + StringHelper.WL(ex));
+                    Logger.V(request.MY()).a(4, "SSLServerCACert: " + StringHelper.GetMessage(ex));
                 }
             }
         }
@@ -580,7 +580,7 @@ namespace ODataProvider {
             }
 
         } catch (Exception ex) {
-            throw new ClientException(StringHelper.WL(ex));
+            throw new ClientException(StringHelper.GetMessage(ex));
         }
     }
 
@@ -737,20 +737,20 @@ namespace ODataProvider {
 
         // For PATCH, PUT and DELETE with no body, the form fields become the body. Without a
         // content type these default to URL encoding.
-        if (StringHelper.sN(method, "patch") || StringHelper.sN(method, "put") || StringHelper.sN(method, "delete")) {
+        if (StringHelper.EqualsIgnoreCase(method, "patch") || StringHelper.EqualsIgnoreCase(method, "put") || StringHelper.EqualsIgnoreCase(method, "delete")) {
             connection.t(method.ToUpper());
-            string bodyType = StringHelper.sB(request.T(), "URL");
+            string bodyType = StringHelper.IfEmpty(request.T(), "URL");
 
             if (body == null || body.Length == 0) {
                 body = BuildPostBody(bodyType);
             }
             connection.xw(body);
-        } else if (StringHelper.sN(method, "get")) {
+        } else if (StringHelper.EqualsIgnoreCase(method, "get")) {
             if (!StringHelper.GD(request.ML())) connection.o(request.ML());
             connection.t("GET");
             connection.xw(body);
         } else if (TextHelper.EqualsIgnoreCase(method, "post")) {
-            string bodyType = StringHelper.sB(request.T(), "URL");
+            string bodyType = StringHelper.IfEmpty(request.T(), "URL");
             // The "querystring" body type sends the form fields in the URL with GET instead of
             // POSTing them.
             if (TextHelper.EqualsIgnoreCase(bodyType, "querystring")) {
@@ -804,9 +804,9 @@ namespace ODataProvider {
                              string url = RedactUrl(connection.f());
 
                              if (!StringHelper.GD(connectionId)) {
-                                 Logger.V(request.MY()).a(2, "[Connection: {0}]\t[Request: {1}] {2} {3}. Error: {4}", connectionId, requestId, connection.I().ToUpper(), url, StringHelper.WL(ex));
+                                 Logger.V(request.MY()).a(2, "[Connection: {0}]\t[Request: {1}] {2} {3}. Error: {4}", connectionId, requestId, connection.I().ToUpper(), url, StringHelper.GetMessage(ex));
                              } else {
-                                 Logger.V(request.MY()).a(2, "[Request: {0}] {1} {2}. Error: {3}", requestId, connection.I().ToUpper(), url, StringHelper.WL(ex));
+                                 Logger.V(request.MY()).a(2, "[Request: {0}] {1} {2}. Error: {3}", requestId, connection.I().ToUpper(), url, StringHelper.GetMessage(ex));
                              }
                          }
 
@@ -904,8 +904,8 @@ namespace ODataProvider {
                       // A literal '|' inside a field value is stored as %7C, because '|' separates
                       // fields. " =" is folded to "=" so "Key =value" still matches the prefix
                       // tests.
-                      fields[i] = StringHelper.jk(fields[i], "%7C", "|");
-                      fields[i] = StringHelper.jk(fields[i] , " =", "=");
+                      fields[i] = StringHelper.Replace(fields[i], "%7C", "|");
+                      fields[i] = StringHelper.Replace(fields[i] , " =", "=");
                   }
 
                   // Replay walks the NextData chain from the top of the file: with nextDataIndex=2
@@ -1167,7 +1167,7 @@ namespace ODataProvider {
               // A non-numeric StatusCode falls back to 200. Setting the status before the response
               // headers are injected mirrors the live order of status, then headers, then
               // ProcessStage(1).
-              statusCode = StringHelper.ss(expectedStatus, 200);
+              statusCode = StringHelper.ToInt(expectedStatus, 200);
               HandleResponseStatus("1.1", statusCode, "");
           }
           // handle ResponseHeaders
@@ -1178,7 +1178,7 @@ namespace ODataProvider {
                       try {
                           string name = TextHelper.Substring(line, 0, line.IndexOf(": "));
                           string value = TextHelper.Substring( line, line.IndexOf(": ") + 2);
-                          if (StringHelper.sN(name, "Set-Cookie")) {
+                          if (StringHelper.EqualsIgnoreCase(name, "Set-Cookie")) {
                               int eq = value.IndexOf("=");
                               string cookieName = TextHelper.Substring(value, 0, eq);
                               connection.x(cookieName, TextHelper.Substring(value, eq + 1), null, null, null, false);
@@ -1321,7 +1321,7 @@ namespace ODataProvider {
                   // expected text is trimmed unless line-break detection is disabled. Trailing
                   // whitespace in binary bodies can therefore cause a mismatch.
                   var matches = caseSensitive && expectedText.Equals(submitted) ||
-                           !caseSensitive && StringHelper.sN(expectedText, submitted);
+                           !caseSensitive && StringHelper.EqualsIgnoreCase(expectedText, submitted);
 
                   if (!matches) {
                     throw new ClientException("The submitted request text does not match the expected request text." +
@@ -1443,11 +1443,11 @@ namespace ODataProvider {
             // With IgnoreOrder, a child whose name differs at the same index is matched to the
             // first submitted sibling with that name. Repeated names therefore all match the same
             // first sibling.
-            if (ignoreOrder && !StringHelper.sN(submitted.GetStringH() ,expected.GetStringH())) {
+            if (ignoreOrder && !StringHelper.EqualsIgnoreCase(submitted.GetStringH() ,expected.GetStringH())) {
                 bool found = false;
                 for (int k = 0; k < childCount; k++) {
                     submitted.SetStringValue(submittedPath + "/[" + (k + 1) + "]");
-                    if (StringHelper.sN(submitted.GetStringH(),expected.GetStringH())) {
+                    if (StringHelper.EqualsIgnoreCase(submitted.GetStringH(),expected.GetStringH())) {
                         found = true;
                         break;
                     }
@@ -1494,14 +1494,14 @@ namespace ODataProvider {
             if (ignoreOrder && !(ByteEncoding.Qt(submitted.G(), expected.G()) &&
                        (!submitted.G().Equals("") ||
                         !expected.G().Equals("") ||
-                        StringHelper.sN(submitted.x(), expected.x()))
+                        StringHelper.EqualsIgnoreCase(submitted.x(), expected.x()))
                       )
                ) {
                 submitted.Y(path);//go back up a level.
                 for (int k = 0; k < submitted.f(); k++) {
                     submitted.Y(path + "/[" + (k + 1) + "]");
                     if (ByteEncoding.Qt(submitted.G(), expected.G())) {
-                        if (StringHelper.sN(submitted.x(), expected.x())) {
+                        if (StringHelper.EqualsIgnoreCase(submitted.x(), expected.x())) {
                           break;
                         }
 
@@ -1554,7 +1554,7 @@ namespace ODataProvider {
      */
     byte[] BuildPostBody(string bodyType) {
         byte[] body = null;
-        if (StringHelper.sN(bodyType, "multipartformdata")) {
+        if (StringHelper.EqualsIgnoreCase(bodyType, "multipartformdata")) {
             body = new byte[0];
             // Layout: boundary, then for each field "\r\n", headers, value, "\r\n" and boundary
             // again, then a closing "--". The header text below must keep the same boundary as the
@@ -1774,8 +1774,8 @@ namespace ODataProvider {
                 string sentHeaders = connection.xn("SentHeaders");
                 string receivedHeaders = connection.x();
                 if (!request.Mz().afz.Equals("\r\n")) {
-                    sentHeaders = StringHelper.jk(sentHeaders, "\r\n", request.Mz().afz);
-                    receivedHeaders = StringHelper.jk(receivedHeaders, "\r\n", request.Mz().afz);
+                    sentHeaders = StringHelper.Replace(sentHeaders, "\r\n", request.Mz().afz);
+                    receivedHeaders = StringHelper.Replace(receivedHeaders, "\r\n", request.Mz().afz);
                 }
 
                 request.Mz().G = sentHeaders.Trim();
@@ -2012,8 +2012,8 @@ namespace ODataProvider {
                 start += 2;
                 // Line endings are normalised to CRLF before counting, so that ResponseLines
                 // matches the lines written.
-                responseBody = StringHelper.jk(responseBody, "\r\n", "\n");
-                responseBody = StringHelper.jk(responseBody, "\n", "\r\n");
+                responseBody = StringHelper.Replace(responseBody, "\r\n", "\n");
+                responseBody = StringHelper.Replace(responseBody, "\n", "\r\n");
                 count = StringHelper.sZ(responseBody, request.Mz().afz).Length;
                 if (entry.X() > 0) {
                     entry.vQ( " | ");
@@ -2051,7 +2051,7 @@ namespace ODataProvider {
                 entry.vQ( " | ");
             }
             entry.vQ("ValidateURL=").vQ(
-                StringHelper.jk(connection.f(), "|", "%7C"));
+                StringHelper.Replace(connection.f(), "|", "%7C"));
         }
         if (entry.X() > 0) {
             entry.vQ( " | ");
@@ -2082,9 +2082,9 @@ namespace ODataProvider {
     byte[] FormatError(CompileException error) {
         string message;
         if (!StringHelper.GD(connectionId)) {
-            message = StringHelper.Uo("[Connection: {0}] [Request: {1}] Exception: {2}", connectionId, requestId, StringHelper.WL(error));
+            message = StringHelper.Uo("[Connection: {0}] [Request: {1}] Exception: {2}", connectionId, requestId, StringHelper.GetMessage(error));
         } else {
-            message = StringHelper.Uo("[Request: {0}] Exception: {1}", requestId, StringHelper.WL(error));
+            message = StringHelper.Uo("[Request: {0}] Exception: {1}", requestId, StringHelper.GetMessage(error));
         }
         byte[] bytes = new byte[0];
         try {
@@ -2105,7 +2105,7 @@ namespace ODataProvider {
         }
 
         if (StringHelper.GD(message)) {
-            message = StringHelper.WL(error);
+            message = StringHelper.GetMessage(error);
         }
 
         // For this mode, connection-level failures, timeouts, resets and 504 become FilterRule,
@@ -2148,11 +2148,11 @@ namespace ODataProvider {
                     refused.K() == 32000
                 ) {
                     string text = message;
-                    if (StringHelper.GD(text) && !StringHelper.sN(statusText,"OK")) {
+                    if (StringHelper.GD(text) && !StringHelper.EqualsIgnoreCase(statusText,"OK")) {
                         text = statusText;
                     }
                     if (StringHelper.GD(text)) {
-                        text = StringHelper.WL(error);
+                        text = StringHelper.GetMessage(error);
                     }
                     throw new FilterRule("" + statusCode, text);
                 }
@@ -2227,7 +2227,7 @@ namespace ODataProvider {
             try {
                 // Byte values are base64 encoded, and string values are URL-encoded. If encoding
                 // throws, the value is left empty, but "name=" is still written.
-                text.vQ(value is byte[] ? StringHelper.bh((byte[])value) : StringHelper.GI((string)value));
+                text.vQ(value is byte[] ? StringHelper.bh((byte[])value) : StringHelper.UrlEncode((string)value));
             } catch (ClientException) {}
         }
         string result = text.ToString();
@@ -2311,9 +2311,9 @@ namespace ODataProvider {
     }
 
     static bool IsCompressed(string encoding) {
-        if (StringHelper.sN(encoding, "gzip") ||
-            StringHelper.sN(encoding, "compress") ||
-            StringHelper.sN(encoding, "deflate")) {
+        if (StringHelper.EqualsIgnoreCase(encoding, "gzip") ||
+            StringHelper.EqualsIgnoreCase(encoding, "compress") ||
+            StringHelper.EqualsIgnoreCase(encoding, "deflate")) {
             return true;
         } else {
             return false;
@@ -2387,7 +2387,7 @@ namespace ODataProvider {
       }
       // Set-Cookie is handled by the cookie event, not stored as a header. Repeated headers are
       // joined with commas under a lower-cased key, so lookups must use lower case.
-      if (!StringHelper.sN(name, "Set-Cookie")) {
+      if (!StringHelper.EqualsIgnoreCase(name, "Set-Cookie")) {
         if (responseHeaders.ContainsKey(name.ToLower())) {
           value = responseHeaders.r(name.ToLower()) + "," + value;
         }
@@ -2641,7 +2641,7 @@ namespace ODataProvider {
         public void Flush(int level, string logFile) {
             CamlStringBuilder text = new CamlStringBuilder();
             text.vQ(StringHelper.Wq(Content));
-            if (StringHelper.sN(ContentEncoding, "BinaryHex")) {
+            if (StringHelper.EqualsIgnoreCase(ContentEncoding, "BinaryHex")) {
                 text.vQ(FormatHex(Buffer, 0, ByteCount));
             } else {
                 text.vQ(StringHelper.jP(Buffer, 0, ByteCount));
@@ -2653,7 +2653,7 @@ namespace ODataProvider {
         public void WriteBytes(int level, string logFile, byte[] data, int offset, int length) {
             CamlStringBuilder text = new CamlStringBuilder();
             text.vQ(StringHelper.Wq(Content));
-            if (StringHelper.sN(ContentEncoding, "BinaryHex")) {
+            if (StringHelper.EqualsIgnoreCase(ContentEncoding, "BinaryHex")) {
                 text.vQ(FormatHex(data, offset, length));
             } else {
                 text.vQ(StringHelper.jP(data, offset, length));

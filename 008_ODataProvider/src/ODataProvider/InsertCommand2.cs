@@ -44,7 +44,7 @@ namespace ODataProvider
 			this.E = new SqlTable(this.E.GetCatalog(), this.E.GetSchema(), tableName);
 			// For the LastResultInfo table the connection info is initialised through l if P
 			// reports it absent.
-			if (StringHelper.sN("LastResultInfo", tableName))
+			if (StringHelper.EqualsIgnoreCase("LastResultInfo", tableName))
 			{
 				ConnectionInfo connectionInfo = azl.u();
 				if (connectionInfo.P("LastResultInfo") == false)
@@ -188,7 +188,7 @@ namespace ODataProvider
 			{
 				// Metadata lookup failures are logged and give a null resolver, so the insert
 				// proceeds without type formatting.
-				azl.xp(StringHelper.WL(error), 1);
+				azl.xp(StringHelper.GetMessage(error), 1);
 			}
 			return resolver ;
 		}

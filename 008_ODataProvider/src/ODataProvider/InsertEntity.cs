@@ -34,7 +34,7 @@ namespace ODataProvider {
             string tableName = table.GetTableName();
             // A "batch_tablehref" value in the request data is used in preference to the table's
             // own href as the POST target.
-            string tableHref = StringHelper.sB(this.RequestData.Dk("batch_tablehref"), table.GetExtraInfo("other:TableHref"));
+            string tableHref = StringHelper.IfEmpty(this.RequestData.Dk("batch_tablehref"), table.GetExtraInfo("other:TableHref"));
             string host = TextHelper.Substring(tableHref, tableHref.IndexOf("://") + 3);
             flag = host.IndexOf("/") > -1;
             if (flag) {

@@ -42,10 +42,10 @@ namespace ODataProvider
 
             for (int j = 0; j < columnCount; j++)
             {
-                // Keys are made by StringHelper.GO on the internal name with an "sps:" prefix.
+                // Keys are made by StringHelper.ToLowerCase on the internal name with an "sps:" prefix.
                 // When a name comes again, the second one becomes its "_id" column, which holds
                 // lookup, user and taxonomy IDs.
-                string key = "sps:" + StringHelper.GO(this.context.LQ("internalname", j));
+                string key = "sps:" + StringHelper.ToLowerCase(this.context.LQ("internalname", j));
                 if (columnMap.ContainsKey(key))
                 {
                     columnMap.s(key + "_id", j);
@@ -143,7 +143,7 @@ namespace ODataProvider
             {
                 for (int j = 0; j < names.F(); j++)
                 {
-                    if (StringHelper.sN(propertyName, (string)names.vS(j)))
+                    if (StringHelper.EqualsIgnoreCase(propertyName, (string)names.vS(j)))
                     {
                         object value = values.vS(j);
                         if (value is string)
@@ -186,7 +186,7 @@ namespace ODataProvider
             {
                 key = TextHelper.Substring(key, "OData_".Length, key.Length);
             }
-            key = StringHelper.GO("sps:" + key);
+            key = StringHelper.ToLowerCase("sps:" + key);
 
             if (columnMap.ContainsKey(key))
             {
@@ -219,11 +219,11 @@ namespace ODataProvider
         private void AddComplexValue(EventQueue row, int index, string name, string typeName, ParsedEntry entry)
         {
 
-            if (StringHelper.sN("SP.ContentTypeId", typeName))
+            if (StringHelper.EqualsIgnoreCase("SP.ContentTypeId", typeName))
             {
                 AppendValue(row, index, FindValue("StringValue", entry.propertyNames, entry.propertyValues));
             }
-            else if (StringHelper.sN("SP.Taxonomy.TaxonomyFieldValue", typeName))
+            else if (StringHelper.EqualsIgnoreCase("SP.Taxonomy.TaxonomyFieldValue", typeName))
             {
                 AppendValue(row, index, FindValue("Label", entry.propertyNames, entry.propertyValues));
                 int idIndex = GetColumnIndex(name + "_id");
@@ -232,7 +232,7 @@ namespace ODataProvider
                     AppendValue(row, idIndex, FindValue("WssId", entry.propertyNames, entry.propertyValues));
                 }
             }
-            else if (StringHelper.sN("SP.FieldUserValue", typeName) || StringHelper.sN("SP.FieldLookupValue", typeName))
+            else if (StringHelper.EqualsIgnoreCase("SP.FieldUserValue", typeName) || StringHelper.EqualsIgnoreCase("SP.FieldLookupValue", typeName))
             {
                 AppendValue(row, index, FindValue("LookupValue", entry.propertyNames, entry.propertyValues));
                 int idIndex = GetColumnIndex(name + "_id");

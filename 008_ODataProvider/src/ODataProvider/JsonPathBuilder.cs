@@ -11,7 +11,7 @@ namespace ODataProvider {
 				if (Error is CompileException) {
 					throw (CompileException)Error;
 				}
-				throw new CompileException("JSON parsing error.", StringHelper.WL(Error));
+				throw new CompileException("JSON parsing error.", StringHelper.GetMessage(Error));
 			}
 		}
 		/// <summary>

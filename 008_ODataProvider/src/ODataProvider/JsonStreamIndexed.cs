@@ -33,7 +33,7 @@ namespace ODataProvider {
                         // "a/b" maps back to "a[0]/b".
                         if (key.IndexOf("[0]") < (key.Length - 3)) {
                             m = true;
-                            string replace = StringHelper.jk(key, "[0]", "");
+                            string replace = StringHelper.Replace(key, "[0]", "");
                             // A trailing "[0]" is dropped from the target, so "a/b[0]" maps "a/b"
                             // to "a/b".
                             if (key.EndsWith("[0]")) {

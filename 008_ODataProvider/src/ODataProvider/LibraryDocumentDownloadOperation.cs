@@ -64,7 +64,7 @@ namespace ODataProvider{
 			}
 			else
 			{
-				b = StringHelper.jk(b, "\\", "/");
+				b = StringHelper.Replace(b, "\\", "/");
 				flag = StringHelper.u(b, "/", false);
 				if (!flag)
 				{
@@ -88,7 +88,7 @@ namespace ODataProvider{
 			}
 			catch (Exception ex)
 			{
-				throw ErrorMessages.CreateError("DownloadDocument", StringHelper.WL(ex), new object[0]);
+				throw ErrorMessages.CreateError("DownloadDocument", StringHelper.GetMessage(ex), new object[0]);
 			}
 
 			bool flag = tables.e(a.ToLower());

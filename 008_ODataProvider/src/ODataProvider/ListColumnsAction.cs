@@ -171,7 +171,7 @@ namespace ODataProvider
             // If the filterable value cannot be converted, the column keeps its default of true.
             try
             {
-                column.IsFilterable = StringHelper.sh(writer.a(column.ColumnIndex), true);
+                column.IsFilterable = StringHelper.ToBool(writer.a(column.ColumnIndex), true);
             }
             catch (CompileException)
             {

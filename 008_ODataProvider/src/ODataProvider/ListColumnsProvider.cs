@@ -25,7 +25,7 @@ namespace ODataProvider
                     RequestData.AI("list", j.GetExtraInfo6(e, "internaltablename"));
                     RequestData.AI("query:table", j.GetExtraInfo6(e, "internaltablename"));
                     i = j.GetExtraInfo6(e, "basetemplate");
-                    isVersionView = StringHelper.sh(j.GetExtraInfo6(e, "isversionview"), false);
+                    isVersionView = StringHelper.ToBool(j.GetExtraInfo6(e, "isversionview"), false);
                     v = !isVersionView;
                     if (!v)
                     {
@@ -87,15 +87,15 @@ namespace ODataProvider
         {
             ValueList<BuilderState> e = new ValueList<BuilderState>();
             StringDictionary<string, ValueList<BuilderState>> i = new StringDictionary<string, ValueList<BuilderState>>();
-            bool j = StringHelper.sh(base.Connection.GetConnectionProperty("showhiddencolumns"), false);
-            bool k = StringHelper.sh(base.Connection.GetConnectionProperty("showpredefinedcolumns"), true);
-            bool l = StringHelper.sh(base.Connection.GetConnectionProperty("usesimplenames"), false);
-            bool p = StringHelper.sh(base.Connection.GetConnectionProperty("getlookupfields"), true);
-            bool r = StringHelper.sh(base.Connection.GetConnectionProperty("usedisplaynames"), false);
-            bool t = StringHelper.sh(base.Connection.GetConnectionProperty("normalizeschema"), false);
-            bool v = StringHelper.sh(base.Connection.GetConnectionProperty("createmultilookupidcolumns"), true);
-            bool x = StringHelper.sh(base.Connection.GetConnectionProperty("createidcolumns"), true);
-            bool aa = StringHelper.sh(base.Connection.GetConnectionProperty("appendInternalName"), false);
+            bool j = StringHelper.ToBool(base.Connection.GetConnectionProperty("showhiddencolumns"), false);
+            bool k = StringHelper.ToBool(base.Connection.GetConnectionProperty("showpredefinedcolumns"), true);
+            bool l = StringHelper.ToBool(base.Connection.GetConnectionProperty("usesimplenames"), false);
+            bool p = StringHelper.ToBool(base.Connection.GetConnectionProperty("getlookupfields"), true);
+            bool r = StringHelper.ToBool(base.Connection.GetConnectionProperty("usedisplaynames"), false);
+            bool t = StringHelper.ToBool(base.Connection.GetConnectionProperty("normalizeschema"), false);
+            bool v = StringHelper.ToBool(base.Connection.GetConnectionProperty("createmultilookupidcolumns"), true);
+            bool x = StringHelper.ToBool(base.Connection.GetConnectionProperty("createidcolumns"), true);
+            bool aa = StringHelper.ToBool(base.Connection.GetConnectionProperty("appendInternalName"), false);
             string ab;
             BuilderState ad;
             bool ae, af, ag;
@@ -123,10 +123,10 @@ namespace ODataProvider
             for (int ac = 0; ac < PendingErrors.F(); ac++)
             {
                 ad = (BuilderState)PendingErrors.vS(ac);
-                ae = StringHelper.sh(ad.Dk("iskey"), false);
-                af = StringHelper.sh(ad.Dk("hidden"), false);
-                ag = StringHelper.sh(ad.Dk("frombasetype"), false);
-                ah = StringHelper.ss(ad.Dk("columnsize"), 0);
+                ae = StringHelper.ToBool(ad.Dk("iskey"), false);
+                af = StringHelper.ToBool(ad.Dk("hidden"), false);
+                ag = StringHelper.ToBool(ad.Dk("frombasetype"), false);
+                ah = StringHelper.ToInt(ad.Dk("columnsize"), 0);
                 aj = ad.Dk("displayname");
                 ak = ad.Dk("name");
                 av = StringHelper.GD(aj) ? false : r;
@@ -178,7 +178,7 @@ namespace ODataProvider
                         {
                             am.AI("iskey", "true");
                         }
-                        am.AI("isreadonly", StringHelper.Gh(StringHelper.sh(ad.Dk("readonly"), false)));
+                        am.AI("isreadonly", StringHelper.Gh(StringHelper.ToBool(ad.Dk("readonly"), false)));
                         am.AI("internalcolumnname", ak);
                         am.AI("columnname", aj);
                         am.AI("description", aj + " of type " + ad.Dk("type"));
@@ -285,7 +285,7 @@ namespace ODataProvider
                         am.AI("other:displayname", aj);
                         am.AI("Filterable", ad.Dk("filterable"));
                         am.AI("iskey", StringHelper.Gh(ae));
-                        am.AI("isreadonly", StringHelper.Gh(StringHelper.sh(ad.Dk("readonly"), false)));
+                        am.AI("isreadonly", StringHelper.Gh(StringHelper.ToBool(ad.Dk("readonly"), false)));
                         am.AI("internalcolumnname", ak);
                         am.AI("columnname", aj);
                         am.AI("description", "The id value of " + ak + ".");
@@ -319,7 +319,7 @@ namespace ODataProvider
                     {
                         am = ar.Cy(@as);
                         at = am.Dk("other:displayname");
-                        av = !aa || !r || !StringHelper.sh(am.Dk("other:frombasetype"), false);
+                        av = !aa || !r || !StringHelper.ToBool(am.Dk("other:frombasetype"), false);
                         if (!av)
                         {
                             at = at + "_" + am.Dk("internalcolumnname");
@@ -396,7 +396,7 @@ namespace ODataProvider
 
         public void AddColumnDefinition(BuilderState c)
         {
-            bool d = !StringHelper.sh(c.Dk("iskey"), false);
+            bool d = !StringHelper.ToBool(c.Dk("iskey"), false);
             if (!d)
             {
                 PendingErrors.l(c, 0);

@@ -205,61 +205,61 @@ internal class ListFieldsActivity : ConnectionCommandBase, IParseListener {
 			for(index = 0; index < entry.propertyNames.F(); index++) {
 				// Each property name is checked against the known names in turn. Properties that
 				// match none of them are ignored.
-				bool notMatch = !StringHelper.sN("TypeAsString", (string) entry.propertyNames.vS(index));
+				bool notMatch = !StringHelper.EqualsIgnoreCase("TypeAsString", (string) entry.propertyNames.vS(index));
 				if (!notMatch) {
 					typeName = (string) entry.propertyValues.vS(index);
 					this.context.LD("type", (string) entry.propertyValues.vS(index));
 				} else {
-					notMatch = !StringHelper.sN("MaxLength", (string) entry.propertyNames.vS(index));
+					notMatch = !StringHelper.EqualsIgnoreCase("MaxLength", (string) entry.propertyNames.vS(index));
 					if (!notMatch) {
 						this.context.LD("columnsize", (string) entry.propertyValues.vS(index));
 					} else {
-						notMatch = !StringHelper.sN("Title", (string) entry.propertyNames.vS(index));
+						notMatch = !StringHelper.EqualsIgnoreCase("Title", (string) entry.propertyNames.vS(index));
 						if (!notMatch) {
 							this.context.LD("displayname", (string) entry.propertyValues.vS(index));
 						} else {
-							notMatch = !StringHelper.sN("InternalName", (string) entry.propertyNames.vS(index));
+							notMatch = !StringHelper.EqualsIgnoreCase("InternalName", (string) entry.propertyNames.vS(index));
 							if (!notMatch) {
 								string internalName = (string) entry.propertyValues.vS(index);
 								this.context.LD("name", internalName);
 								// iskey is "true" only for the field whose internal name matches
 								// "id". Every other field gets "false".
-								notMatch = !StringHelper.sN("id", internalName);
+								notMatch = !StringHelper.EqualsIgnoreCase("id", internalName);
 								if (!notMatch) {
 									this.context.LD("iskey", "true");
 								} else {
 									this.context.LD("iskey", "false");
 								}
 							} else {
-								notMatch = !StringHelper.sN("Required", (string) entry.propertyNames.vS(index));
+								notMatch = !StringHelper.EqualsIgnoreCase("Required", (string) entry.propertyNames.vS(index));
 								if (!notMatch) {
 									this.context.LD("isrequired", (string) entry.propertyValues.vS(index));
 								} else {
-									notMatch = !StringHelper.sN("Hidden", (string) entry.propertyNames.vS(index));
+									notMatch = !StringHelper.EqualsIgnoreCase("Hidden", (string) entry.propertyNames.vS(index));
 									if (!notMatch) {
 										this.context.LD("hidden", (string) entry.propertyValues.vS(index));
 									} else {
-										notMatch = !StringHelper.sN("ReadOnlyField", (string) entry.propertyNames.vS(index));
+										notMatch = !StringHelper.EqualsIgnoreCase("ReadOnlyField", (string) entry.propertyNames.vS(index));
 										if (!notMatch) {
 											this.context.LD("readonly", (string) entry.propertyValues.vS(index));
 										} else {
-											notMatch = !StringHelper.sN("FromBaseType", (string) entry.propertyNames.vS(index));
+											notMatch = !StringHelper.EqualsIgnoreCase("FromBaseType", (string) entry.propertyNames.vS(index));
 											if (!notMatch) {
 												this.context.LD("frombasetype", (string) entry.propertyValues.vS(index));
 											} else {
-												notMatch = !StringHelper.sN("SspId", (string) entry.propertyNames.vS(index));
+												notMatch = !StringHelper.EqualsIgnoreCase("SspId", (string) entry.propertyNames.vS(index));
 												if (!notMatch) {
 													termStoreId = (string) entry.propertyValues.vS(index);
 												} else {
-													notMatch = !StringHelper.sN("TermSetId", (string) entry.propertyNames.vS(index));
+													notMatch = !StringHelper.EqualsIgnoreCase("TermSetId", (string) entry.propertyNames.vS(index));
 													if (!notMatch) {
 														termSetId = (string) entry.propertyValues.vS(index);
 													} else {
-														notMatch = !StringHelper.sN("AnchorId", (string) entry.propertyNames.vS(index));
+														notMatch = !StringHelper.EqualsIgnoreCase("AnchorId", (string) entry.propertyNames.vS(index));
 														if (!notMatch) {
 															anchorId = (string) entry.propertyValues.vS(index);
 														} else {
-															notMatch = !StringHelper.sN("OutputType", (string) entry.propertyNames.vS(index));
+															notMatch = !StringHelper.EqualsIgnoreCase("OutputType", (string) entry.propertyNames.vS(index));
 															if (!notMatch) {
 																outputType = (string) entry.propertyValues.vS(index);
 															}
@@ -278,7 +278,7 @@ internal class ListFieldsActivity : ConnectionCommandBase, IParseListener {
 			// The taxonomy ids are written only for TaxonomyFieldType fields. For these the three
 			// ids come from SspId, TermSetId and AnchorId, and an id that was absent from the
 			// entry stays null.
-			bool notSpecialType = !StringHelper.sN(typeName, "TaxonomyFieldType");
+			bool notSpecialType = !StringHelper.EqualsIgnoreCase(typeName, "TaxonomyFieldType");
 			if (!notSpecialType) {
 				this.context.LD("termstoreid", termStoreId);
 				this.context.LD("termsetid", termSetId);
@@ -287,9 +287,9 @@ internal class ListFieldsActivity : ConnectionCommandBase, IParseListener {
 				// For a Calculated field the type written earlier is written again with the name
 				// of its result type appended, in the form "Calculated(name)". The name comes from
 				// FieldTypeNames.
-				notSpecialType = !StringHelper.sN(typeName, "Calculated");
+				notSpecialType = !StringHelper.EqualsIgnoreCase(typeName, "Calculated");
 				if (!notSpecialType) {
-					this.context.LD("type", String.Concat(typeName, "(", FieldTypeNames.GetFieldTypeName(StringHelper.ss(outputType, 2)), ")"));
+					this.context.LD("type", String.Concat(typeName, "(", FieldTypeNames.GetFieldTypeName(StringHelper.ToInt(outputType, 2)), ")"));
 				}
 			}
 			// Qy runs once per field entry, after all of its properties have been handled.
@@ -352,18 +352,18 @@ internal class ListPermissionsActivity : ConnectionCommandBase, IParseListener {
 			for(index = 0; index < entry.propertyNames.F(); index++) {
 				string name = (string) entry.propertyNames.vS(index);
 				object value = entry.propertyValues.vS(index);
-				bool notMatch = !StringHelper.sN("principalid", name);
+				bool notMatch = !StringHelper.EqualsIgnoreCase("principalid", name);
 				if (!notMatch) {
 					this.context.LD("principalid", (string) value);
 				} else {
-					notMatch = !StringHelper.sN("member", name);
+					notMatch = !StringHelper.EqualsIgnoreCase("member", name);
 					if (!notMatch) {
 						// The member and roledefinitionbindings values are cast to ParsedEntry,
 						// and only their editUri is kept. If the value is not a ParsedEntry, the
 						// cast throws InvalidCastException.
 						this.context.LD("memberdeferred", ((ParsedEntry) value).editUri);
 					} else {
-						notMatch = !StringHelper.sN("roledefinitionbindings", name);
+						notMatch = !StringHelper.EqualsIgnoreCase("roledefinitionbindings", name);
 						if (!notMatch) {
 							this.context.LD("roledefinitionbindingsdeferred", ((ParsedEntry) value).editUri);
 						}

@@ -485,7 +485,7 @@ namespace ODataProvider {
           continue;
         }
         if (sqlColumn is EvdeFen.Sql.SqlGeneralColumn) {
-              selectedColumns.Add(StringHelper.GO(sqlColumn.GetColumnName()));
+              selectedColumns.Add(StringHelper.ToLowerCase(sqlColumn.GetColumnName()));
         }
       }
       string table = args.GetVariable("table");
@@ -539,7 +539,7 @@ namespace ODataProvider {
                                                                    sqlTable.GetName());
         foreach (EvdeFen.Sql.ColumnInfo column in columns) {
           string fieldName = StringHelper.Coalesce(column.GetExtraInfo("internalcolumnname"), column.GetColumnName());
-          string internalName = StringHelper.GO(fieldName);
+          string internalName = StringHelper.ToLowerCase(fieldName);
           if (internalNames.ContainsKey(internalName)) {
             internalName = internalName + "_id"; }
           internalNames.Put(internalName,

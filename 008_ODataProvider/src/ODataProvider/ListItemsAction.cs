@@ -42,7 +42,7 @@ namespace ODataProvider
                 throw new ClientException(e);
             }
 
-            string fields = StringHelper.sB(args.DL("fields"), "");
+            string fields = StringHelper.IfEmpty(args.DL("fields"), "");
             // "*" sends an empty IncludedFields value, which asks for every field. Otherwise the
             // caller's fields are sent together with a fixed set of internal fields, and some
             // names in that set appear twice.

@@ -13,7 +13,7 @@ namespace ODataProvider
         public void StoreTableInfo()
         {
             NameValueStore c = new NameValueStore();
-            bool d = StringHelper.sh(base.Connection.GetConnectionProperty("usesimplenames"), false);
+            bool d = StringHelper.ToBool(base.Connection.GetConnectionProperty("usesimplenames"), false);
             for (int e = 0; e < PendingErrors.F(); e++)
             {
                 PropertyBag i = (PropertyBag)PendingErrors.vS(e);

@@ -79,47 +79,47 @@ namespace ODataProvider {
 		public override EvdeFen.Sql.ColumnInfo[] GetColumns(string schemaName, string tableName, string tableType) 
 		{
 			ColumnCollection tableColumnList;
-			if (StringHelper.sN("sys_catalogs", tableType)) {
+			if (StringHelper.EqualsIgnoreCase("sys_catalogs", tableType)) {
 				tableColumnList = GetCatalogColumns();
-			} else if (StringHelper.sN("sys_schemas", tableType)) {
+			} else if (StringHelper.EqualsIgnoreCase("sys_schemas", tableType)) {
 				tableColumnList = GetSchemaColumns();
-			} else if (StringHelper.sN("sys_tables", tableType)) {
+			} else if (StringHelper.EqualsIgnoreCase("sys_tables", tableType)) {
 				tableColumnList = GetTableColumns();
-			} else if (StringHelper.sN("sys_views", tableType)) {
+			} else if (StringHelper.EqualsIgnoreCase("sys_views", tableType)) {
 				tableColumnList = GetViewColumns();
-			} else if (StringHelper.sN("sys_tablesviews", tableType)) {
+			} else if (StringHelper.EqualsIgnoreCase("sys_tablesviews", tableType)) {
 				tableColumnList = GetTablesViewsColumns();
-			} else if (StringHelper.sN("sys_tablecolumns", tableType)) {
+			} else if (StringHelper.EqualsIgnoreCase("sys_tablecolumns", tableType)) {
 				tableColumnList = this.GetTableColumnColumns();
-			} else if (StringHelper.sN("sys_viewcolumns", tableType)) {
+			} else if (StringHelper.EqualsIgnoreCase("sys_viewcolumns", tableType)) {
 				tableColumnList = GetViewColumnColumns();
-			} else if (StringHelper.sN("sys_procedures", tableType)) {
+			} else if (StringHelper.EqualsIgnoreCase("sys_procedures", tableType)) {
 				tableColumnList = GetProcedureColumns();
-			} else if (StringHelper.sN("sys_procedureparameters", tableType)) {
+			} else if (StringHelper.EqualsIgnoreCase("sys_procedureparameters", tableType)) {
 				tableColumnList = GetProcedureParameterColumns();
-			} else if (StringHelper.sN("sys_keycolumns", tableType)) {
+			} else if (StringHelper.EqualsIgnoreCase("sys_keycolumns", tableType)) {
 				tableColumnList = GetKeyColumnColumns();
-			} else if (StringHelper.sN("sys_foreignkeys", tableType)) {
+			} else if (StringHelper.EqualsIgnoreCase("sys_foreignkeys", tableType)) {
 				tableColumnList = GetForeignKeyColumns();
-			} else if (StringHelper.sN("sys_connection_props", tableType) || StringHelper.sN("sys_connection_properties", tableType)) {
+			} else if (StringHelper.EqualsIgnoreCase("sys_connection_props", tableType) || StringHelper.EqualsIgnoreCase("sys_connection_properties", tableType)) {
 				tableColumnList = GetConnectionPropColumns();
-			} else if (StringHelper.sN("sys_sqlinfo", tableType)) {
+			} else if (StringHelper.EqualsIgnoreCase("sys_sqlinfo", tableType)) {
 				tableColumnList = GetSqlInfoColumns();
-			} else if (StringHelper.sN("sys_querystats", tableType)) {
+			} else if (StringHelper.EqualsIgnoreCase("sys_querystats", tableType)) {
 				tableColumnList = GetQueryStatsColumns();
-			} else if (StringHelper.sN("sys_syncstatus", tableType)) {
+			} else if (StringHelper.EqualsIgnoreCase("sys_syncstatus", tableType)) {
 				tableColumnList = GetSyncStatusColumns();
-			} else if (StringHelper.sN("sys_identity", tableType)) {
+			} else if (StringHelper.EqualsIgnoreCase("sys_identity", tableType)) {
 				tableColumnList = GetIdentityColumns();
-			} else if (StringHelper.sN("sys_indexes", tableType)) {
+			} else if (StringHelper.EqualsIgnoreCase("sys_indexes", tableType)) {
 				tableColumnList = GetIndexColumns();
-			} else if (StringHelper.sN("sys_options", tableType)) {
+			} else if (StringHelper.EqualsIgnoreCase("sys_options", tableType)) {
 				tableColumnList = GetOptionColumns();
-			} else if (StringHelper.sN("sys_information", tableType)) {
+			} else if (StringHelper.EqualsIgnoreCase("sys_information", tableType)) {
 				tableColumnList = GetInformationColumns();
 			} else {
 				// Any table type not listed here is reported as a missing table. Names are
-				// compared through sN, and sys_connection_props and sys_connection_properties
+				// compared through EqualsIgnoreCase, and sys_connection_props and sys_connection_properties
 				// share one layout.
 				throw new CompileException("", ErrorFactory2.c("The table [{0}] does not exist.", tableType));
 			}
@@ -166,7 +166,7 @@ namespace ODataProvider {
 			string tableName = null;
 			string schemaName = null;
 			bool pseudoColumns = false;
-			pseudoColumns = StringHelper.sh(this.GetCriteriaValue(select, "IsPseudoColumn", queryParams), false);
+			pseudoColumns = StringHelper.ToBool(this.GetCriteriaValue(select, "IsPseudoColumn", queryParams), false);
 			string catalogName = this.GetCriteriaValue(select, "CatalogName", queryParams);
 			// The raw SchemaName, TableName and ColumnName filters are read with ignoreOperator
 			// set to true and kept in fields, because the Get*Rows methods test them again after
@@ -215,49 +215,49 @@ namespace ODataProvider {
 			{
 				rows = null;
 			}
-			else if (StringHelper.sN("sys_catalogs", select.GetTableName()))
+			else if (StringHelper.EqualsIgnoreCase("sys_catalogs", select.GetTableName()))
 			{
 				rows = GetCatalogRows(customCatalogs);
 			}
-			else if (StringHelper.sN("sys_schemas", select.GetTableName()))
+			else if (StringHelper.EqualsIgnoreCase("sys_schemas", select.GetTableName()))
 			{
 				rows = GetSchemaRows(catalogName);
 			}
-			else if (StringHelper.sN("sys_tables", select.GetTableName()))
+			else if (StringHelper.EqualsIgnoreCase("sys_tables", select.GetTableName()))
 			{
 				string[] tableTypes = this.GetCriteriaValues(select, "TableType", queryParams);
 				rows = GetTableRows(catalogName, schemaName, tableName, tableTypes, customTables);
 			}
-			else if (StringHelper.sN("sys_views", select.GetTableName()))
+			else if (StringHelper.EqualsIgnoreCase("sys_views", select.GetTableName()))
 			{
 				rows = GetViewRows(catalogName, schemaName, tableName, customViews);
 			}
-			else if (StringHelper.sN("sys_tablesviews", select.GetTableName()))
+			else if (StringHelper.EqualsIgnoreCase("sys_tablesviews", select.GetTableName()))
 			{
 				rows = GetTablesViewsRows(catalogName, schemaName, tableName);
 			}
-			else if (StringHelper.sN("sys_tablecolumns", select.GetTableName()))
+			else if (StringHelper.EqualsIgnoreCase("sys_tablecolumns", select.GetTableName()))
 			{
 				string isKeyText = this.GetCriteriaValue(select, "IsKey", queryParams);
-				bool isKey = StringHelper.sh(isKeyText, false);
+				bool isKey = StringHelper.ToBool(isKeyText, false);
 				// Type 1 asks GetColumnRows for the full column listing and type 3 for primary-key
 				// columns only, so WHERE IsKey = true narrows the result to keys.
 				int type = isKey ? 3 : 1;
 				rows = this.GetColumnRows(catalogName, schemaName, tableName, columnName, type, pseudoColumns, customTableColumns);
 			}
-			else if (StringHelper.sN("sys_viewcolumns", select.GetTableName()))
+			else if (StringHelper.EqualsIgnoreCase("sys_viewcolumns", select.GetTableName()))
 			{
 				string isKeyText = this.GetCriteriaValue(select, "IsKey", queryParams);
-				bool isKey = StringHelper.sh(isKeyText, false);
+				bool isKey = StringHelper.ToBool(isKeyText, false);
 				int type = isKey ? 3 : 1;
 				rows = this.GetColumnRows(catalogName, schemaName, tableName, columnName, type, pseudoColumns, customViewColumns);
 			}
 
-			else if (StringHelper.sN("sys_indexes", select.GetTableName()))
+			else if (StringHelper.EqualsIgnoreCase("sys_indexes", select.GetTableName()))
 			{
 				rows = GetIndexRows(catalogName, schemaName, tableName);
 			}
-			else if (StringHelper.sN("sys_procedures", select.GetTableName()))
+			else if (StringHelper.EqualsIgnoreCase("sys_procedures", select.GetTableName()))
 			{
 				// Procedure lookups read CatalogName and SchemaName again here, and these values
 				// replace the ones read for the other tables.
@@ -272,7 +272,7 @@ namespace ODataProvider {
 				rows = GetProcedureRows(catalogName, schemaName, procedureName, pType);
 			}
 			
-			else if (StringHelper.sN("sys_procedureparameters", select.GetTableName()))
+			else if (StringHelper.EqualsIgnoreCase("sys_procedureparameters", select.GetTableName()))
 			{
 				catalogName = this.GetCriteriaValue(select, "CatalogName", queryParams);
 				schemaName = this.GetCriteriaValue(select, "SchemaName", queryParams);
@@ -282,10 +282,10 @@ namespace ODataProvider {
 				procedureName = StringHelper.eU(procedureNameFilter, stringBuilder) ? null : stringBuilder.ToString();
 				rows = this.GetProcedureParameterRows(catalogName, schemaName, procedureName, parameterName);
 			}
-			else if (StringHelper.sN("sys_keycolumns", select.GetTableName()))
+			else if (StringHelper.EqualsIgnoreCase("sys_keycolumns", select.GetTableName()))
 			{
 				string isKeyText = this.GetCriteriaValue(select, "IsForeignKey", queryParams);
-				bool isForeignKey = StringHelper.sh(isKeyText, false);
+				bool isForeignKey = StringHelper.ToBool(isKeyText, false);
 				// Type 2 returns primary-key rows followed by imported foreign-key rows, 3 returns
 				// primary keys only, and 4 returns imported foreign keys only. IsForeignKey is
 				// checked first, so when both flags are true the result is foreign keys.
@@ -297,7 +297,7 @@ namespace ODataProvider {
 				else
 				{
 					isKeyText = this.GetCriteriaValue(select, "IsKey", queryParams);
-					bool isKey = StringHelper.sh(isKeyText, false);
+					bool isKey = StringHelper.ToBool(isKeyText, false);
 					if (isKey)
 					{
 						type = 3;
@@ -305,27 +305,27 @@ namespace ODataProvider {
 				}
 				rows = this.GetKeyColumnRows(catalogName, schemaName, tableName, columnName, type, pseudoColumns, null);
 			}
-			else if (StringHelper.sN("sys_foreignkeys", select.GetTableName()))
+			else if (StringHelper.EqualsIgnoreCase("sys_foreignkeys", select.GetTableName()))
 			{
 				// Type 5 lists imported foreign keys. Only a ForeignKeyType equal to
 				// FOREIGNKEY_TYPE_EXPORT switches to type 6, and every other value, including
 				// none, keeps imports.
 				int type = 5;
 				string foreignKeyType = this.GetCriteriaValue(select, "ForeignKeyType", queryParams);
-				if (StringHelper.sN("FOREIGNKEY_TYPE_EXPORT", foreignKeyType))
+				if (StringHelper.EqualsIgnoreCase("FOREIGNKEY_TYPE_EXPORT", foreignKeyType))
 				{
 					type = 6;
 				}
 				rows = this.GetForeignKeyRows(catalogName, schemaName, tableName, columnName, type, pseudoColumns, null);
 			}
-			else if (StringHelper.sN("sys_connection_props", select.GetTableName()) || StringHelper.sN("sys_connection_properties", select.GetTableName()))
+			else if (StringHelper.EqualsIgnoreCase("sys_connection_props", select.GetTableName()) || StringHelper.EqualsIgnoreCase("sys_connection_properties", select.GetTableName()))
 			{
 				ConnectionPropertyTable propertyTable = ConnectionProperties.GetPropertyMetadata();
 				ValueList<string> propertyNames = connection.ListConnectionPropertyNames();
 				for (int i = 0; i < propertyTable.e(); i++)
 				{
 					BuilderState propertyRow = propertyTable.h(i);
-					string propertyName = StringHelper.Gs(propertyRow.Dk("PropertyName"));
+					string propertyName = StringHelper.ToLowerCase(propertyRow.Dk("PropertyName"));
 					// RTK, OAuthClientId and OAuthClientSecret are skipped, so their Value column
 					// is never filled from the live connection.
 					if (StringHelper.e(propertyName, "RTK") || StringHelper.e(propertyName, "OAuthClientId") || StringHelper.e(propertyName, "OAuthClientSecret")) { continue; }
@@ -366,30 +366,30 @@ namespace ODataProvider {
 				propertyTable.G();
 				rows = propertyTable.h();
 			}
-			else if (StringHelper.sN("sys_sqlinfo", select.GetTableName()))
+			else if (StringHelper.EqualsIgnoreCase("sys_sqlinfo", select.GetTableName()))
 			{
 				rows = this.GetSqlInfoRows(select.GetCriteria(), connection);
 			}
-			else if (StringHelper.sN("sys_querystats", select.GetTableName()))
+			else if (StringHelper.EqualsIgnoreCase("sys_querystats", select.GetTableName()))
 			{
 				string idStr = this.GetCriteriaValue(select, "Id", queryParams);
 				string conIDStr = this.GetCriteriaValue(select, "ConnectionId", queryParams);
 				rows = this.GetQueryStatsRows(conIDStr, idStr);
 			}
-			else if (StringHelper.sN("sys_syncstatus", select.GetTableName()))
+			else if (StringHelper.EqualsIgnoreCase("sys_syncstatus", select.GetTableName()))
 			{
 				string queryText = this.GetCriteriaValue(select, "Query", queryParams);
 				rows = GetSyncStatusRows(queryText);
 			}
-			else if (StringHelper.sN("sys_identity", select.GetTableName()))
+			else if (StringHelper.EqualsIgnoreCase("sys_identity", select.GetTableName()))
 			{
 				rows = GetIdentityRows();
 			}
-			else if (StringHelper.sN("sys_options", select.GetTableName()))
+			else if (StringHelper.EqualsIgnoreCase("sys_options", select.GetTableName()))
 			{
 				rows = GetOptionRows(select.GetCriteria());
 			}
-			else if (StringHelper.sN("sys_information", select.GetTableName()))
+			else if (StringHelper.EqualsIgnoreCase("sys_information", select.GetTableName()))
 			{
 				rows = GetInformationRows();
 			}
@@ -407,7 +407,7 @@ namespace ODataProvider {
 			}
 			catch (System.Exception exception)
 			{
-				throw new CompileException("GetSchemas", StringHelper.WL(exception), exception);
+				throw new CompileException("GetSchemas", StringHelper.GetMessage(exception), exception);
 			}
 			ValueList<BuilderState> rows = new ValueList<BuilderState>();
 			if (catalogs != null)
@@ -451,7 +451,7 @@ namespace ODataProvider {
 			}
 			catch (System.Exception exception)
 			{
-				throw new CompileException("GetCatalogs", StringHelper.WL(exception), exception);
+				throw new CompileException("GetCatalogs", StringHelper.GetMessage(exception), exception);
 			}
 			ValueList<BuilderState> rows = new ValueList<BuilderState>();
 			if (schemas != null)
@@ -493,7 +493,7 @@ namespace ODataProvider {
 			}
 			catch (System.Exception exception)
 			{
-				throw new CompileException("", StringHelper.WL(exception), exception);
+				throw new CompileException("", StringHelper.GetMessage(exception), exception);
 			}
 			// The raw filter is applied again only when eU returns true for it with no builder,
 			// that is, in the cases where a null name was passed to the listing call.
@@ -590,7 +590,7 @@ namespace ODataProvider {
 							// error text. The text is prefixed with the status code and a colon
 							// when a code exists, for example "404:Not found". The literal FAILED
 							// is used only when a message exists but the code is empty.
-							if (!StringHelper.sh(result.Dk("Success"), false))
+							if (!StringHelper.ToBool(result.Dk("Success"), false))
 							{
 								string errorMessage = result.Dk("ErrorMessage");
 								string errorStatusCode = result.Dk("ErrorStatusCode");
@@ -785,7 +785,7 @@ namespace ODataProvider {
 				// Each row has a slot for every custom table column and every custom view column.
 				// A table fills only its table slots and leaves the view slots null, and a view
 				// does the reverse, so every row has the same width.
-				bool isTable = StringHelper.sN("TABLE", tableInfo.GetTableType());
+				bool isTable = StringHelper.EqualsIgnoreCase("TABLE", tableInfo.GetTableType());
 				// customTables and customViews are set by GetTablesViewsColumns through
 				// MergeCustomTablesViews. If those columns have not been built yet, both lists are
 				// null and rows have only the six fixed values.
@@ -864,7 +864,7 @@ namespace ODataProvider {
 				}
 				catch (System.Exception ex)
 				{
-					connection.WriteLog(StringHelper.WL(ex), 1);
+					connection.WriteLog(StringHelper.GetMessage(ex), 1);
 				}
 			}
 			else
@@ -886,7 +886,7 @@ namespace ODataProvider {
 				}
 				catch (System.Exception ex2)
 				{
-					connection.WriteLog(StringHelper.WL(ex2), 1);
+					connection.WriteLog(StringHelper.GetMessage(ex2), 1);
 				}
 			}
 			if (StringHelper.eU(schemaNameFilter, null) && schemaNameFilter != null)
@@ -908,7 +908,7 @@ namespace ODataProvider {
 			{
 				BuilderState row = SessionFactory.CreateSession();
 				EvdeFen.Sql.ColumnInfo columnInfo = columns.e(i);
-				bool isPseudoColumn = StringHelper.sh(columnInfo.GetExtraInfo("IsPseudoColumn"), false);
+				bool isPseudoColumn = StringHelper.ToBool(columnInfo.GetExtraInfo("IsPseudoColumn"), false);
 				// When IsPseudoColumn = true is requested, only pseudo columns are kept. Otherwise
 				// a pseudo column is kept only if it appears in the PseudoColumns connection
 				// property for this table pattern.
@@ -929,9 +929,9 @@ namespace ODataProvider {
 				{
 					continue;
 				}
-				// A column name pattern compares with sN against the name stored in the collection
+				// A column name pattern compares with EqualsIgnoreCase against the name stored in the collection
 				// at position i.
-				if (columnPattern != null && !StringHelper.sN(columnPattern, columns.i(i)))
+				if (columnPattern != null && !StringHelper.EqualsIgnoreCase(columnPattern, columns.i(i)))
 				{ 
 					continue;
 				}
@@ -975,7 +975,7 @@ namespace ODataProvider {
 				{
 					row.AI("PrimaryKeyName", columnInfo.GetExtraInfo("PrimaryKeyName"));
 				}
-				bool isArray = StringHelper.sh(columnInfo.GetExtraInfo("IsArray"), false);
+				bool isArray = StringHelper.ToBool(columnInfo.GetExtraInfo("IsArray"), false);
 				row.AI("IsArray", isArray ? "true" : "false");
 				row.AI("IsPseudoColumn", isPseudoColumn ? "true" : "false");
 				if (columnInfo.GetPrecision() > -1)
@@ -1061,7 +1061,7 @@ namespace ODataProvider {
 				}
 				catch (System.Exception ex)
 				{
-					connection.WriteLog(StringHelper.WL(ex), 1);
+					connection.WriteLog(StringHelper.GetMessage(ex), 1);
 				}
 				return this.CreateForeignKeyRows(foreignKeys, "FOREIGNKEY_TYPE_EXPORT");
 			}
@@ -1071,7 +1071,7 @@ namespace ODataProvider {
 			}
 			catch (System.Exception ex)
 			{
-				connection.WriteLog(StringHelper.WL(ex), 1);
+				connection.WriteLog(StringHelper.GetMessage(ex), 1);
 			}
 			return this.CreateForeignKeyRows(foreignKeys, "FOREIGNKEY_TYPE_IMPORT");
 		}
@@ -1144,7 +1144,7 @@ namespace ODataProvider {
 				row.AI("NumbericScale", spParameterInfo.GetScale() + "");
 				row.AI("IsNullable", spParameterInfo.GetIsNullable() + "");
 				row.AI("IsRequired", spParameterInfo.GetIsRequired() + "");
-				bool isArray = StringHelper.sh(spParameterInfo.GetExtraInfo("IsArray"), false);
+				bool isArray = StringHelper.ToBool(spParameterInfo.GetExtraInfo("IsArray"), false);
 				row.AI("IsArray", isArray ? "true" : "false");
 				row.AI("Description", spParameterInfo.GetDescription());
 				row.AI("Ordinal", spParameterInfo.GetOrdinal() + "");
@@ -1819,7 +1819,7 @@ namespace ODataProvider {
 				{
 					// Every parse failure, including the invalid-value error thrown above, is
 					// wrapped again in a ConnectorException.
-					throw new CompileException("", StringHelper.WL(exception), exception);
+					throw new CompileException("", StringHelper.GetMessage(exception), exception);
 				}
 			}
 			return overrides;
@@ -1938,7 +1938,7 @@ namespace ODataProvider {
 					}
 					catch (System.Exception ex)
 					{
-						throw new CompileException("", StringHelper.WL(ex), ex);
+						throw new CompileException("", StringHelper.GetMessage(ex), ex);
 					}
 				}
 			}
@@ -1962,7 +1962,7 @@ namespace ODataProvider {
 					}
 					catch (System.Exception ex)
 					{
-						throw new CompileException("", StringHelper.WL(ex), ex);
+						throw new CompileException("", StringHelper.GetMessage(ex), ex);
 					}
 				}
 			}
@@ -2222,8 +2222,8 @@ namespace ODataProvider {
 			{
 				tableType = table.GetTableType();
 			}
-			if (StringHelper.sN("VIEW", tableType)){defaultValue = false; } else { defaultValue = true; }
-			string result = (StringHelper.sh(table.GetExtraInfo("IsUpdateable"), defaultValue) ? "true" : "false");
+			if (StringHelper.EqualsIgnoreCase("VIEW", tableType)){defaultValue = false; } else { defaultValue = true; }
+			string result = (StringHelper.ToBool(table.GetExtraInfo("IsUpdateable"), defaultValue) ? "true" : "false");
 			return result;
 		}
 		

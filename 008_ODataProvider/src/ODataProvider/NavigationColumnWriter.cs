@@ -17,7 +17,7 @@ namespace ODataProvider
 			EvdeFen.Sql.ColumnInfo[] cols = ODataProvider.ColumnProvider.O((EvdeFen.Sql.IDataConnection) this.Connection, args.DL("tablename"));
 			for (int i = 0; i < cols.Length; i++)
 			{
-				if (ODataProvider.StringHelper.sh(cols[i].GetExtraInfo("other:isnavigation"),false))
+				if (ODataProvider.StringHelper.ToBool(cols[i].GetExtraInfo("other:isnavigation"),false))
 				{
 					args.LD("name", cols[i].GetExtraInfo("other:internalcolumnname"));
 					args.LD("associatedtable", cols[i].GetExtraInfo("other:navgationreftable"));

@@ -126,9 +126,9 @@ namespace ODataProvider
             while (keys.Dn())
             {
                 String key = (String)keys.DS();
-                // Header names are matched through StringHelper.sN; if the header appears more
+                // Header names are matched through StringHelper.EqualsIgnoreCase; if the header appears more
                 // than once, the last one wins.
-                if (StringHelper.sN("www-authenticate", key))
+                if (StringHelper.EqualsIgnoreCase("www-authenticate", key))
                 {
                     authenticateHeader = (string)headers.r(key);
                 }

@@ -97,7 +97,7 @@ namespace ODataProvider{
 				}
 			}
 			if (!StringHelper.GD(connection.GetConnectionProperty("UseIdUrl"))) {
-				state.AI("useprimarykeys", "" + !StringHelper.sh(connection.GetConnectionProperty("UseIdUrl"), false));
+				state.AI("useprimarykeys", "" + !StringHelper.ToBool(connection.GetConnectionProperty("UseIdUrl"), false));
 			}
 			if (!StringHelper.GD(connection.GetConnectionProperty("KerbosSPN"))) {
 				state.AI("kerberosspn", connection.GetConnectionProperty("KerbosSPN"));
@@ -239,7 +239,7 @@ namespace ODataProvider{
 					logonUrl = uri.Scheme + "://" + uri.Host + ":" + uri.Port + "/biprws/logon/long";
 				}
 				catch (Exception ex) {
-					throw new CompileException("500", StringHelper.WL(ex));
+					throw new CompileException("500", StringHelper.GetMessage(ex));
 				}
 
 				state.AI("url", logonUrl);
@@ -327,7 +327,7 @@ namespace ODataProvider{
 		public static int GetSessionTimeoutMinutes(SharePointConnection2 connection) {
 			int minutes = 24 * 60;
 
-			if (StringHelper.sN("SAPBUSINESSONE", connection.GetConnectionProperty("authscheme"))) {
+			if (StringHelper.EqualsIgnoreCase("SAPBUSINESSONE", connection.GetConnectionProperty("authscheme"))) {
 				minutes = 30;
 			}
 			return minutes;
@@ -358,9 +358,9 @@ namespace ODataProvider{
 		}
 
 		static bool ParseApplyTransformations(String value) {
-			if (StringHelper.sN(value, "All"))
+			if (StringHelper.EqualsIgnoreCase(value, "All"))
 				return true;
-			else if (StringHelper.sN(value, "Off"))
+			else if (StringHelper.EqualsIgnoreCase(value, "Off"))
 				return false;
 			else if (value.ToLower().Contains("aggregate"))
 				return true;
@@ -436,9 +436,9 @@ namespace ODataProvider{
 				if (columns[i].GetIsKey()) {
 					fromKeyType = columns[i].GetExtraInfo("other:internaldatatype");
 				}
-				else if (StringHelper.sh(columns[i].GetExtraInfo("other:isnavigation"), false) && StringHelper.sN(columns[i].GetExtraInfo("other:internalcolumnname"), navProperty)) {
+				else if (StringHelper.ToBool(columns[i].GetExtraInfo("other:isnavigation"), false) && StringHelper.EqualsIgnoreCase(columns[i].GetExtraInfo("other:internalcolumnname"), navProperty)) {
 					refTable = columns[i].GetExtraInfo("other:navgationreftable");
-					isCollection = StringHelper.sh(columns[i].GetExtraInfo("other:naviscollection"), false);
+					isCollection = StringHelper.ToBool(columns[i].GetExtraInfo("other:naviscollection"), false);
 				}
 			}
 

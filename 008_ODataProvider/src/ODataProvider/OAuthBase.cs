@@ -57,7 +57,7 @@ internal class OAuthBase : ODataRequestBuilder {
       RequestData.AI("OAuthAccessTokenUrl", RefreshTokenUrl);
     }
 
-    if(!StringHelper.sN(GrantType, "PASSWORD") && (StringHelper.GD(ClientId) || StringHelper.GD(ClientSecret))) {
+    if(!StringHelper.EqualsIgnoreCase(GrantType, "PASSWORD") && (StringHelper.GD(ClientId) || StringHelper.GD(ClientSecret))) {
       throw LocalizedMessages.CreateError("GetOAuthAccessToken", "The OAuthClientId and OAuthClientSecret values must be specified.");
     }
 

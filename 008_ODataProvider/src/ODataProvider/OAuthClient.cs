@@ -675,7 +675,7 @@ internal class OAuthClient
         {
             // '+' from form encoding is rewritten as %20 so that a space signs the same whether it
             // came from the query or from a parameter.
-            normalized.vQ(StringHelper.jk((string)pairs.vS(position), "+", "%20"));
+            normalized.vQ(StringHelper.Replace((string)pairs.vS(position), "+", "%20"));
             skip = position == pairs.F() - 1;
             if (!skip)
             {
@@ -772,7 +772,7 @@ internal class OAuthClient
                             store.AddCertificate(PendingSignatureName());
                             store.SetStoreKindByName(PendingSignatureKey());
                             store.SetPassword(PendingSignatureValue());
-                            store.SetAlias(StringHelper.sB(SignedParameterNames(), "*"));
+                            store.SetAlias(StringHelper.IfEmpty(SignedParameterNames(), "*"));
                             store.CloseStore();
                             signature = store.GetCertificateData();
                         }
@@ -906,7 +906,7 @@ internal class OAuthClient
                 string valueType = jsonCursor.W();
                 // JSON fields whose value is null are skipped, so they do not overwrite the token
                 // with an empty string.
-                skip = StringHelper.sN(valueType, "NULL");
+                skip = StringHelper.EqualsIgnoreCase(valueType, "NULL");
                 if (!skip)
                 {
                     string name = jsonCursor.G();
@@ -1568,7 +1568,7 @@ internal class OAuthClient
         CamlStringBuilder body = new CamlStringBuilder();
         // Values are form-encoded here, but the names of the extra parameters below are added as
         // given.
-        body.vQ("grant_type=password&username=" + StringHelper.GI(user) + "&password=" + StringHelper.GI(password) + (StringHelper.GD(scope) ? "" : "&scope=" + StringHelper.GI(scope)));
+        body.vQ("grant_type=password&username=" + StringHelper.UrlEncode(user) + "&password=" + StringHelper.UrlEncode(password) + (StringHelper.GD(scope) ? "" : "&scope=" + StringHelper.UrlEncode(scope)));
         bool skip = !useBasicAuth;
         if (!skip)
         {
@@ -1579,13 +1579,13 @@ internal class OAuthClient
             skip = StringHelper.GD(this.clientId);
             if (!skip)
             {
-                body.vQ("&client_id=").vQ(StringHelper.GI(this.clientId));
+                body.vQ("&client_id=").vQ(StringHelper.UrlEncode(this.clientId));
             }
 
             skip = StringHelper.GD(clientSecret);
             if (!skip)
             {
-                body.vQ("&client_secret=").vQ(StringHelper.GI(clientSecret));
+                body.vQ("&client_secret=").vQ(StringHelper.UrlEncode(clientSecret));
             }
         }
 
@@ -1593,7 +1593,7 @@ internal class OAuthClient
         for (keys = extraParameters.i(); keys.Dn(); )
         {
             string name = (string)keys.DS();
-            body.vQ("&" + name + "=" + StringHelper.GI((string)extraParameters.r(name)));
+            body.vQ("&" + name + "=" + StringHelper.UrlEncode((string)extraParameters.r(name)));
         }
 
         handler.SetRequestBody(body.ToString());
@@ -1667,7 +1667,7 @@ internal class OAuthClient
         }
         else
         {
-            result = StringHelper.GI(value);
+            result = StringHelper.UrlEncode(value);
         }
 
         return result;

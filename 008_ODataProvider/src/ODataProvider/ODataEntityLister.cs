@@ -54,7 +54,7 @@ namespace ODataProvider {
     public virtual void RegisterEntity(BuilderState row) {
       string dataFormat = Connection.GetConnectionProperty("DataFormat");
       // Only the first row with a content type sets it, and only when DataFormat is empty or AUTO.
-      if (StringHelper.GD(contentType) && !StringHelper.GD(row.Dk("contenttype")) && (StringHelper.GD(dataFormat) || StringHelper.sN(dataFormat, "AUTO"))) {
+      if (StringHelper.GD(contentType) && !StringHelper.GD(row.Dk("contenttype")) && (StringHelper.GD(dataFormat) || StringHelper.EqualsIgnoreCase(dataFormat, "AUTO"))) {
         contentType = row.Dk("contenttype");
       }
 
@@ -79,7 +79,7 @@ namespace ODataProvider {
         // When the row has no href, it is built from the base URL, which ends in a slash whenever
         // it is not empty.
         if (StringHelper.GD(href)) {
-          href = entityBaseUrl + StringHelper.GI(name);
+          href = entityBaseUrl + StringHelper.UrlEncode(name);
         }
         Context.LD("other:TableHref", href);
         Context.LD("other:TableKind", row.Dk("kind"));

@@ -96,7 +96,7 @@ namespace ODataProvider
 			string entryBody =
 				(slash + "<entry xmlns:d=\"" + _namespace + (odataVersion >= 4 ? "/data" : "") + "\" xmlns:m=\"" + _namespace + "/metadata\"  xmlns=\"http://www.w3.org/2005/Atom\">\r\n" +
 					(!StringHelper.GD(entry) ? slash + "  <id>" + entry + "</id>\r\n" : "") +
-					(StringHelper.GD(resourceType) ? "" : slash + "  <category scheme=\"" + _namespace + "/scheme\" term=\"" + StringHelper.bW(resourceNamespace + "." + resourceType) + "\" />\r\n") +
+					(StringHelper.GD(resourceType) ? "" : slash + "  <category scheme=\"" + _namespace + "/scheme\" term=\"" + StringHelper.EscapeXml(resourceNamespace + "." + resourceType) + "\" />\r\n") +
 					(!StringHelper.GD(entryEditLink) ? entryEditLink + "\r\n" : "") +
 					slash + "  <content type=\"application/xml\">\r\n" +
 					slash + "    <m:properties>\r\n" +
@@ -334,12 +334,12 @@ namespace ODataProvider
 				!odataProperty.InternalDataType.Equals("Edm.Byte")
 			)))
 			{
-				ret = spaces + "<d:" + odataProperty.InternalColumnName + " m:type=\"" + (odataProperty.InternalDataType.StartsWith("Edm") ? "" : "#") + odataProperty.InternalDataType + "\">" + StringHelper.bW(odataProperty.Caption) + "</d:" + odataProperty.InternalColumnName + ">\r\n";
+				ret = spaces + "<d:" + odataProperty.InternalColumnName + " m:type=\"" + (odataProperty.InternalDataType.StartsWith("Edm") ? "" : "#") + odataProperty.InternalDataType + "\">" + StringHelper.EscapeXml(odataProperty.Caption) + "</d:" + odataProperty.InternalColumnName + ">\r\n";
 			}
 			else if (odataProperty.InternalDataType.Equals("Edm.Boolean"))
-				ret = spaces + "<d:" + odataProperty.InternalColumnName + " m:type=\"Edm.Boolean\">" + StringHelper.bW(odataProperty.Caption.ToLower()) + "</d:" + odataProperty.InternalColumnName + ">\r\n";
+				ret = spaces + "<d:" + odataProperty.InternalColumnName + " m:type=\"Edm.Boolean\">" + StringHelper.EscapeXml(odataProperty.Caption.ToLower()) + "</d:" + odataProperty.InternalColumnName + ">\r\n";
 			else if (odataProperty.InternalDataType.Equals("Edm.Date") || odataProperty.InternalDataType.Equals("Edm.DateTime") || odataProperty.InternalDataType.Equals("Edm.DateTimeOffset") || odataProperty.InternalDataType.Equals("Edm.Time") || odataProperty.InternalDataType.Equals("Edm.TimeOfDay"))
-				ret = spaces + "<d:" + odataProperty.InternalColumnName + " m:type=\"" + odataProperty.InternalDataType + "\">" + StringHelper.bW(FormatDateValue(odataProperty.Caption, odataProperty.InternalDataType, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateTimeFormat)) + "</d:" + odataProperty.InternalColumnName + ">\r\n";
+				ret = spaces + "<d:" + odataProperty.InternalColumnName + " m:type=\"" + odataProperty.InternalDataType + "\">" + StringHelper.EscapeXml(FormatDateValue(odataProperty.Caption, odataProperty.InternalDataType, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateTimeFormat)) + "</d:" + odataProperty.InternalColumnName + ">\r\n";
 			else
 				throw LocalizedMessages.CreateError("ADO Core", "The type {0} is not a recognized type. Available types are listed on http://docs.oasis-open.org/odata/odata/v4.0/errata02/os/complete/part3-csdl/odata-v4.0-errata02-os-part3-csdl-complete.html#_Toc406397943", new object[] { odataProperty.InternalDataType });
 
@@ -390,7 +390,7 @@ namespace ODataProvider
 					value = "duration'" + value + "'";
 				else if (type.EndsWith("edm.boolean"))
 				{
-					bool _result = StringHelper.sh(value, false);
+					bool _result = StringHelper.ToBool(value, false);
 					if (_result)
 						value = "true";
 					else
@@ -399,7 +399,7 @@ namespace ODataProvider
 				else if (type.Equals("edm.string"))
 				{
 					value = value.Replace("'", "''");
-					value = "'" + (encodeValue ? StringHelper.GI(value) : value) + "'";
+					value = "'" + (encodeValue ? StringHelper.UrlEncode(value) : value) + "'";
 				}
 
 
@@ -438,21 +438,21 @@ namespace ODataProvider
 				else if (type.Equals("edm.single") || type.Equals("edm.float"))
 					value = value + "f";
 				else if (type.Equals("edm.binary"))
-					value = "binary'" + (encodeValue ? StringHelper.GI(value) : value) + "'";
+					value = "binary'" + (encodeValue ? StringHelper.UrlEncode(value) : value) + "'";
 				else if (type.EndsWith("edm.boolean"))
 				{
-					bool _result = StringHelper.sh(value, false);
+					bool _result = StringHelper.ToBool(value, false);
 					if (_result)
 						value = "true";
 					else
 						value = "false";
 				}
 				else if (type.StartsWith("edm.geography"))
-					value = "geography'" + (encodeValue ? StringHelper.GI(value) : value) + "'";
+					value = "geography'" + (encodeValue ? StringHelper.UrlEncode(value) : value) + "'";
 				else if (type.Equals("edm.string"))
 				{
 					value = value.Replace("'", "''");
-					value = "'" + (encodeValue ? StringHelper.GI(value) : value) + "'";
+					value = "'" + (encodeValue ? StringHelper.UrlEncode(value) : value) + "'";
 				}
 			}
 			return value;

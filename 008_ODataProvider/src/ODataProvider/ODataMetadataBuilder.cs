@@ -25,13 +25,13 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 		// The table is looked up only when a name is given and either views or resource URLs are
 		// enabled.
 		if(!(StringHelper.GD(TableName)||(!NavigationAsViews&&!allowResourceUrl)))table=ColumnProvider.Y(args,args.DL("tablename"),true);operation=new SessionOperation();isNavigationTable=false;
-		if(table!=null&&(StringHelper.sN(table.GetExtraInfo("other:TableKind"),"navigation_set")||StringHelper.sN(table.GetExtraInfo("other:TableKind"),"navigation_single"))) {
+		if(table!=null&&(StringHelper.EqualsIgnoreCase(table.GetExtraInfo("other:TableKind"),"navigation_set")||StringHelper.EqualsIgnoreCase(table.GetExtraInfo("other:TableKind"),"navigation_single"))) {
 			// The parent name is the segment before the last one in the href. For example,
 			// "x/Orders/Items" first becomes "x/Orders" and then "Orders".
 			isNavigationTable=true;tableHref=table.GetExtraInfo("other:TableHref");parentName=TextHelper.Substring(tableHref,0,tableHref.LastIndexOf('/'));parentName=TextHelper.Substring(parentName,parentName.LastIndexOf('/')+1);args.LJ(operation,RequestData);
 		} else {
 			if(TableName!=null&&!TableName.Equals(EntitySetName))RequestData.AI("entityset",EntitySetName);
-			if(allowResourceUrl) {RequestData.AI("_odataserviceurl",Connection.GetConnectionProperty("_odataserviceurl"));isResourceUrl=table!=null&&StringHelper.sh(table.GetExtraInfo("other:IsResourceURL"),false);if(isResourceUrl)RequestData.AI("_odatatablefeeddata",Connection.GetConnectionProperty("_odatatablefeeddata"));else RequestData.Dy("_odatatablefeeddata");}
+			if(allowResourceUrl) {RequestData.AI("_odataserviceurl",Connection.GetConnectionProperty("_odataserviceurl"));isResourceUrl=table!=null&&StringHelper.ToBool(table.GetExtraInfo("other:IsResourceURL"),false);if(isResourceUrl)RequestData.AI("_odatatablefeeddata",Connection.GetConnectionProperty("_odatatablefeeddata"));else RequestData.Dy("_odatatablefeeddata");}
 			args.LJ(operation,RequestData);
 		}
 		columnSize=Connection.GetConnectionProperty("ColumnSize");defaultColumnSize=Connection.GetConnectionProperty("DefaultColumnSize");if(!StringHelper.GD(TableName))LoadTableRenames();
@@ -39,7 +39,7 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 		// without them.
 		try {tables=Connection.GetTables(Context.DL("catalogname"),Context.DL("schemaname"),null);
 		foreach(EvdeFen.Sql.TableInfo current in tables) { tableInfo=current;
-			if(!(StringHelper.GD(tableInfo.GetExtraInfo("other:TableRealName"))||StringHelper.sN(tableInfo.GetExtraInfo("other:TableRealName"),tableInfo.GetTableName())))ColumnRenames.O(tableInfo.GetExtraInfo("other:TableRealName"),tableInfo.GetTableName());
+			if(!(StringHelper.GD(tableInfo.GetExtraInfo("other:TableRealName"))||StringHelper.EqualsIgnoreCase(tableInfo.GetExtraInfo("other:TableRealName"),tableInfo.GetTableName())))ColumnRenames.O(tableInfo.GetExtraInfo("other:TableRealName"),tableInfo.GetTableName());
 		}
 		} catch(System.Exception) { }
 		Context.Qk().DB(true);model=operation.GetSession();
@@ -107,7 +107,7 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 			foreach(ColumnInfo3 entitySet in cache.AssociationSets) {
 				// Only the first entity set with a matching name in the first cache that has one
 				// is described.
-				if(StringHelper.sN(entitySet.Name, relationName)) {
+				if(StringHelper.EqualsIgnoreCase(entitySet.Name, relationName)) {
 					match = entitySet;
 					break;
 				}
@@ -491,7 +491,7 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 		// PopulateSchema.
 		if(ColumnRenames.ContainsKey(column.TableName))column.TableName=ColumnRenames.e(column.TableName);
 		// With ETags enabled, the Etag column is marked as allowed in WHERE.
-		if(UseETags&&StringHelper.sN(column.Name,"etag"))Context.LD("other:IsValidInWhere","true");
+		if(UseETags&&StringHelper.EqualsIgnoreCase(column.Name,"etag"))Context.LD("other:IsValidInWhere","true");
 		Context.LD("ColumnName",ODataRequestBuilder.TruncateToMaxLength(column.Name));
 		Context.LD("IsKey",column.IsKey?"true":"false");
 		if(!column.IsNullable)Context.LD("IsNullable","false");
@@ -535,7 +535,7 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 		}
 		// Written for any value other than "false", including the set names stored by
 		// CreateColumn.
-		if(!StringHelper.sN(column.NavigationIsCollection,"false"))
+		if(!StringHelper.EqualsIgnoreCase(column.NavigationIsCollection,"false"))
 		Context.LD("other:naviscollection",column.NavigationIsCollection);
 		if(column.IsEnumeration)Context.LD("other:isenumeration","true");
 		if(column.IsCollection)Context.LD("other:iscollection","true");

@@ -52,8 +52,8 @@ namespace ODataProvider
 			serviceUrl=url;
 			metadata=new QueryNode();
 			metadata.Title=url;
-			getAnnotations=StringHelper.sh(arguments.DL("getannotations"),false);
-			getFunctions=StringHelper.sh(arguments.DL("getfunctions"),false);
+			getAnnotations=StringHelper.ToBool(arguments.DL("getannotations"),false);
+			getFunctions=StringHelper.ToBool(arguments.DL("getfunctions"),false);
 			Reader=new MetadataReader();
 			Reader.SetCallback(this);
 			Reader.SetFlag(false);
@@ -185,10 +185,10 @@ namespace ODataProvider
 				{
 					throw ((CompileException)parseError);
 				}
-				throw new CompileException("xml",StringHelper.WL(parseError));
+				throw new CompileException("xml",StringHelper.GetMessage(parseError));
 			}
 			metadata.Rank=ODataVersion;
-			bool sortColumns=StringHelper.sh(base.Context.DL("sortcolumns"),true);
+			bool sortColumns=StringHelper.ToBool(base.Context.DL("sortcolumns"),true);
 			if(resolveTargets)
 			{
 				for(int i=0; i<pendingTypeRefs.F(); i++)
@@ -408,7 +408,7 @@ namespace ODataProvider
 				if(parseError==null)
 				{
 					elementPath=elementPath+"/"+StripPrefix(elementName);
-					if(StringHelper.sN(elementPath,"/edmx"))
+					if(StringHelper.EqualsIgnoreCase(elementPath,"/edmx"))
 					{
 						string version=Reader.ParseValue("Version");
 						if(!StringHelper.GD(version)&&version.Equals("4.0"))
@@ -417,7 +417,7 @@ namespace ODataProvider
 							WriteLog(8,"Set detected ODataVersion based on $metadata to: "+ODataVersion);
 						}
 					}
-					else if(StringHelper.sN(elementPath,"/edmx/dataservices"))
+					else if(StringHelper.EqualsIgnoreCase(elementPath,"/edmx/dataservices"))
 					{
 						double dataServiceVersion=-1;
 						double maxVersion=-1;
@@ -452,7 +452,7 @@ namespace ODataProvider
 					else if(elementName.Equals("EntityType"))
 					{
 						TableSchema entity=new TableSchema();
-						entity.IsReadOnly=StringHelper.sh(Reader.ParseValue("Abstract"),false);
+						entity.IsReadOnly=StringHelper.ToBool(Reader.ParseValue("Abstract"),false);
 						entity.Path=Reader.ParseValue("BaseType");
 						entity.Name=Reader.ParseValue("Name");
 						for(int i=0; i<Reader.GetCountB(); i++)
@@ -494,7 +494,7 @@ namespace ODataProvider
 						string isBound=Reader.ParseValue("IsBound");
 						if(!StringHelper.GD(isBound))
 						{
-							function.IsReadOnly=StringHelper.sh(isBound,function.IsView);
+							function.IsReadOnly=StringHelper.ToBool(isBound,function.IsView);
 						}
 						currentSchema.Functions.Add(function);
 					}
@@ -548,15 +548,15 @@ namespace ODataProvider
 						string isSideEffecting=Reader.ParseValue("IsSideEffecting");
 						if(!StringHelper.GD(isBindable))
 						{
-							function.IsView=StringHelper.sh(isBindable,function.IsView);
+							function.IsView=StringHelper.ToBool(isBindable,function.IsView);
 						}
 						if(!StringHelper.GD(isComposable))
 						{
-							function.IsHidden=StringHelper.sh(isComposable,function.IsHidden);
+							function.IsHidden=StringHelper.ToBool(isComposable,function.IsHidden);
 						}
 						if(!StringHelper.GD(isSideEffecting))
 						{
-							function.IsSystem=StringHelper.sh(isSideEffecting,function.IsSystem);
+							function.IsSystem=StringHelper.ToBool(isSideEffecting,function.IsSystem);
 						}
 						function.Schema=Reader.ParseValue("HttpMethod");
 					}
@@ -586,7 +586,7 @@ namespace ODataProvider
 						}
 						if(!StringHelper.GD(nullable))
 						{
-							parameter.IsKey=StringHelper.sh(nullable,parameter.IsKey);
+							parameter.IsKey=StringHelper.ToBool(nullable,parameter.IsKey);
 						}
 						if(!StringHelper.GD(precision)&&StringHelper.WO(precision))
 						{
@@ -641,24 +641,24 @@ namespace ODataProvider
 					}
 					else if(resolveTargets)
 					{
-						if(elementName.Equals("PropertyRef")&&StringHelper.sN(elementPath,"/edmx/dataservices/schema/entitytype/key/propertyref"))
+						if(elementName.Equals("PropertyRef")&&StringHelper.EqualsIgnoreCase(elementPath,"/edmx/dataservices/schema/entitytype/key/propertyref"))
 						{
 							currentEntity.Keys.Add(currentSchema.Namespace+"."+Reader.ParseValue("Name"));
 						}
-						else if(elementName.Equals("Property")&&StringHelper.sN(elementPath,"/edmx/dataservices/schema/entitytype/property"))
+						else if(elementName.Equals("Property")&&StringHelper.EqualsIgnoreCase(elementPath,"/edmx/dataservices/schema/entitytype/property"))
 						{
 							SortInfo property=new SortInfo();
 							property.SortKey=Reader.ParseValue("Name");
 							property.Name=ODataFormatter.NormalizeEdmType(Reader.ParseValue("Type"));
-							property.Ascending=StringHelper.sh(Reader.ParseValue("Nullable"),true);
+							property.Ascending=StringHelper.ToBool(Reader.ParseValue("Nullable"),true);
 							property.Prefix=Reader.ParseValue("MaxLength");
 							if(!StringHelper.GD(Reader.ParseValue("Scale"))&&StringHelper.WO(Reader.ParseValue("Scale")))
 							{
-								property.Limit=StringHelper.ss(Reader.ParseValue("Scale"),property.Limit);
+								property.Limit=StringHelper.ToInt(Reader.ParseValue("Scale"),property.Limit);
 							}
 							if(!StringHelper.GD(Reader.ParseValue("Precision"))&&StringHelper.WO(Reader.ParseValue("Precision")))
 							{
-								property.Offset=StringHelper.ss(Reader.ParseValue("Precision"),property.Offset);
+								property.Offset=StringHelper.ToInt(Reader.ParseValue("Precision"),property.Offset);
 							}
 							for(int i=0; i<Reader.GetCountB(); i++)
 							{
@@ -690,8 +690,8 @@ namespace ODataProvider
 						{
 							if(getAnnotations)
 							{
-								bool onProperty=StringHelper.sN(elementPath,"/edmx/dataservices/schema/entitytype/property/annotation");
-								bool onEntity=StringHelper.sN(elementPath,"/edmx/dataservices/schema/entitytype/annotation");
+								bool onProperty=StringHelper.EqualsIgnoreCase(elementPath,"/edmx/dataservices/schema/entitytype/property/annotation");
+								bool onEntity=StringHelper.EqualsIgnoreCase(elementPath,"/edmx/dataservices/schema/entitytype/annotation");
 								if(onProperty||onEntity)
 								{
 									OptionGroup annotation=new OptionGroup();
@@ -727,11 +727,11 @@ namespace ODataProvider
 							{
 								if(!StringHelper.GD(Reader.ParseValue("containstarget")))
 								{
-									navigation.IsHidden=StringHelper.sh(Reader.ParseValue("containstarget"),false);
+									navigation.IsHidden=StringHelper.ToBool(Reader.ParseValue("containstarget"),false);
 								}
 								navigation.Path=Reader.ParseValue("Partner");
 								navigation.Description=Reader.ParseValue("Type");
-								navigation.IsEnabled=StringHelper.sh(Reader.ParseValue("Nullable"),true);
+								navigation.IsEnabled=StringHelper.ToBool(Reader.ParseValue("Nullable"),true);
 							}
 							else
 							{
@@ -780,7 +780,7 @@ namespace ODataProvider
 							string underlyingType=Reader.ParseValue("UnderlyingType");
 							if(!StringHelper.GD(isFlags))
 							{
-								enumType.IsNullable=StringHelper.sh(isFlags,false);
+								enumType.IsNullable=StringHelper.ToBool(isFlags,false);
 							}
 							if(!StringHelper.GD(underlyingType))
 							{
@@ -790,12 +790,12 @@ namespace ODataProvider
 							currentComplexType=enumType;
 							currentSchema.ComplexTypes.O(enumType.Schema+"."+enumType.Name,currentComplexType);
 						}
-						else if(elementName.Equals("Property")&&StringHelper.sN(elementPath,"/edmx/dataservices/schema/complextype/property"))
+						else if(elementName.Equals("Property")&&StringHelper.EqualsIgnoreCase(elementPath,"/edmx/dataservices/schema/complextype/property"))
 						{
 							SortInfo property=new SortInfo();
 							property.SortKey=Reader.ParseValue("Name");
 							property.Name=Reader.ParseValue("Type");
-							property.Ascending=StringHelper.sh(Reader.ParseValue("Nullable"),true);
+							property.Ascending=StringHelper.ToBool(Reader.ParseValue("Nullable"),true);
 							property.Prefix=Reader.ParseValue("MaxLength");
 							property.IsKey=false;
 							ResolvePropertyType(property,property.Name);
@@ -814,7 +814,7 @@ namespace ODataProvider
 			try
 			{
 				elementName=StripPrefix(elementName);
-				if(getAnnotations&&elementName.Equals("EnumMember")&&!StringHelper.GD(annotationValue)&&StringHelper.sN(elementPath,"/edmx/dataservices/schema/entitytype/property/annotation/enummember"))
+				if(getAnnotations&&elementName.Equals("EnumMember")&&!StringHelper.GD(annotationValue)&&StringHelper.EqualsIgnoreCase(elementPath,"/edmx/dataservices/schema/entitytype/property/annotation/enummember"))
 				{
 					OptionGroup annotation=currentEntity.Columns.s().Children.s();
 					if(annotation.Names==null)
@@ -825,7 +825,7 @@ namespace ODataProvider
 				}
 				else if(getAnnotations&&elementName.Equals("String")&&!StringHelper.GD(annotationValue))
 				{
-					if(StringHelper.sN(elementPath,"/edmx/dataservices/schema/entitytype/property/annotation/string"))
+					if(StringHelper.EqualsIgnoreCase(elementPath,"/edmx/dataservices/schema/entitytype/property/annotation/string"))
 					{
 						SortInfo property=currentEntity.Columns.s();
 						if(property.Children==null)
@@ -834,7 +834,7 @@ namespace ODataProvider
 						}
 						property.Children.s().Options.O("String",annotationValue);
 					}
-					else if(getAnnotations&&StringHelper.sN(elementPath,"/edmx/dataservices/schema/entitytype/annotation/string"))
+					else if(getAnnotations&&StringHelper.EqualsIgnoreCase(elementPath,"/edmx/dataservices/schema/entitytype/annotation/string"))
 					{
 						if(currentEntity.Groups==null)
 						{

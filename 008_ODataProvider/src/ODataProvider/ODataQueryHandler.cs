@@ -80,7 +80,7 @@ namespace ODataProvider {
       }
       EvdeFen.Sql.ColumnInfo[] columns = ColumnProvider.W( args, parser.GetSelect().GetTable().GetCatalog(), parser.GetSelect().GetTable().GetSchema(), parser.GetSelect().GetTableName() );
 
-      if ( StringHelper.sN( table.GetExtraInfo( "other:TableKind" ), "navigation_set" ) || StringHelper.sN( table.GetExtraInfo( "other:TableKind" ), "navigation_single" ) ) {
+      if ( StringHelper.EqualsIgnoreCase( table.GetExtraInfo( "other:TableKind" ), "navigation_set" ) || StringHelper.EqualsIgnoreCase( table.GetExtraInfo( "other:TableKind" ), "navigation_single" ) ) {
         isNavigation = true;
         UseIdUrl = false;
       }
@@ -114,7 +114,7 @@ namespace ODataProvider {
           Options.SetNavigationSetName( table.GetExtraInfo( "other:TableKind" ) );
           kind = "navigation_set".Equals( table.GetExtraInfo( "other:TableKind" ) ) ? "Collection" : "Entity";
           RequestData.AI( "navigationType", kind );
-          parentIsSingle = StringHelper.sh( table.GetExtraInfo( "other:ParentIsSingle" ), false );
+          parentIsSingle = StringHelper.ToBool( table.GetExtraInfo( "other:ParentIsSingle" ), false );
           if ( !parentIsSingle ) {
             RequestData.AI( "parentType", "EntitySet" );
           } else {
@@ -132,7 +132,7 @@ namespace ODataProvider {
       // When none of these navigation/kind conditions hold, the query addresses a single entity,
       // so ordering, top, skip and client-side paging are all switched off.
       if ( !( ( resolvedFromParent || isNavigation || ( !kind.Equals( "Entity" ) && !kind.Equals( "Singleton" ) ) )
-          && !( !resolvedFromParent && isNavigation && StringHelper.sh( table.GetExtraInfo( "other:ParentIsSingle" ), false ) )
+          && !( !resolvedFromParent && isNavigation && StringHelper.ToBool( table.GetExtraInfo( "other:ParentIsSingle" ), false ) )
           && ( !resolvedFromParent || ( !kind.Equals( "Entity" ) && !kind.Equals( "Singleton" ) ) ) ) ) {
         ApplyOrderBy = ApplyTop = ApplySkip = UseClientSidePaging = false;
       }
@@ -143,7 +143,7 @@ namespace ODataProvider {
       string expandClause = Options.BuildExpandClause( ServiceUrl, entitySet, table.GetExtraInfo( "other:TableHref" ) );
       string countOption = Options.GetCountOption();
 
-      if ( StringHelper.sN( countOption, "CountOnly" ) ) {
+      if ( StringHelper.EqualsIgnoreCase( countOption, "CountOnly" ) ) {
         IncludeSelect = false;
         ApplyOrderBy = ApplySkip = ApplyTop = false;
         if ( !StringHelper.GD( expandClause ) ) {
@@ -235,7 +235,7 @@ namespace ODataProvider {
         if ( nextToken.IndexOf( "cdataoffset=" ) > -1 ) {
           // "cdataoffset=" is 12 characters, so the rest of the token is the skip value; anything
           // unparsable falls back to zero.
-          this.SkipCount = StringHelper.ss( TextHelper.Substring( nextToken, 12 ), 0 );
+          this.SkipCount = StringHelper.ToInt( TextHelper.Substring( nextToken, 12 ), 0 );
         } else {
           ApplyDirectUrl( nextToken );
           urlResolved = true;
@@ -362,7 +362,7 @@ namespace ODataProvider {
 
         if ( isNavigation ) {
           if ( StringHelper.GD( RequestData.Dk( "apply" ) ) ) {
-            if ( StringHelper.sN( table.GetExtraInfo( "other:TableKind" ), "navigation_set" ) ) {
+            if ( StringHelper.EqualsIgnoreCase( table.GetExtraInfo( "other:TableKind" ), "navigation_set" ) ) {
               RequestData.AI( "kind", "EntitySet" );
             } else {
               RequestData.AI( "kind", "Singleton" );
@@ -400,7 +400,7 @@ namespace ODataProvider {
           if ( StringHelper.GD( tableHref ) ) {
             // When neither the table nor the arguments give a href, it is built from the service
             // URL and the table name.
-            tableHref = ServiceUrl + StringHelper.GI( parser.GetSelect().GetTableName() );
+            tableHref = ServiceUrl + StringHelper.UrlEncode( parser.GetSelect().GetTableName() );
           }
         }
 
@@ -562,7 +562,7 @@ namespace ODataProvider {
             state.UH( "elementmap:name", column.GetColumnName(), mapIndex++ );
           }
         } else {
-          if ( StringHelper.sh( column.GetExtraInfo( "other:iscollection" ), false ) ) {
+          if ( StringHelper.ToBool( column.GetExtraInfo( "other:iscollection" ), false ) ) {
             string name = column.GetColumnName();
             if ( !StringHelper.GD( column.GetExtraInfo( "other:internalcolumnname" ) ) ) {
               name = column.GetExtraInfo( "other:internalcolumnname" );
@@ -599,7 +599,7 @@ namespace ODataProvider {
         parentName = TextHelper.Substring( parentName, parentName.LastIndexOf( '/' ) + 1 );
       }
 
-      if ( !ODataRequestBuilder.ValidateKeyColumns( columns, ( EvdeFen.Sql.IDataConnection )Connection, keyValues, statement, StringHelper.sh( table.GetExtraInfo( "other:ParentIsSingle" ), false ) ) ) {
+      if ( !ODataRequestBuilder.ValidateKeyColumns( columns, ( EvdeFen.Sql.IDataConnection )Connection, keyValues, statement, StringHelper.ToBool( table.GetExtraInfo( "other:ParentIsSingle" ), false ) ) ) {
         bool useIdUrl = UseIdUrl;
         // UseIdUrl is off while the key predicate is built and is restored only when a URL
         // results.
@@ -646,7 +646,7 @@ namespace ODataProvider {
 
     static void CollectReflectedValues( EvdeFen.Sql.ColumnInfo[] columns, string infoName, CommandArguments args, EvdeFen.Sql.SqlConditionNode criteria, StringDictionary<string, string> values ) {
       foreach ( EvdeFen.Sql.ColumnInfo column in columns ) {
-        if ( !StringHelper.GD( column.GetExtraInfo( infoName ) ) && StringHelper.sh( column.GetExtraInfo( infoName ), false ) ) {
+        if ( !StringHelper.GD( column.GetExtraInfo( infoName ) ) && StringHelper.ToBool( column.GetExtraInfo( infoName ), false ) ) {
           if ( args.DL( column.GetColumnName() ) != null ) {
             values.O( column.GetColumnName(), args.DL( column.GetColumnName() ) );
           } else if ( criteria != null ) {

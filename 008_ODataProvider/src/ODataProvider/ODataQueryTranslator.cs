@@ -208,23 +208,23 @@ namespace ODataProvider {
 			AppendTransformation(builder, "compute", clauses.Compute);
 
 			if (StringHelper.GD(clauses.Filter) == false )
-				AppendTransformation(builder, "filter", StringHelper.GI(clauses.Filter));
+				AppendTransformation(builder, "filter", StringHelper.UrlEncode(clauses.Filter));
 
 			// When both group and aggregate exist they are merged into a single
 			// groupby(...,aggregate(...)) step. The else branch covers aggregation without
 			// grouping.
 			if( !(clauses.GroupBy == null || clauses.Aggregate == null))
-				AppendTransformation(builder, "groupby", clauses.GroupBy + ",aggregate(" + StringHelper.GI(clauses.Aggregate) + ")");
+				AppendTransformation(builder, "groupby", clauses.GroupBy + ",aggregate(" + StringHelper.UrlEncode(clauses.Aggregate) + ")");
 			else {
 				AppendTransformation(builder, "groupby", clauses.GroupBy);
 				if (clauses.Aggregate != null )
-					AppendTransformation(builder, "aggregate", StringHelper.GI(clauses.Aggregate));
+					AppendTransformation(builder, "aggregate", StringHelper.UrlEncode(clauses.Aggregate));
 			}
 
 			// HAVING is applied as a filter after grouping, so it can refer to the aggregate
 			// aliases.
 			if (StringHelper.GD(clauses.Having) == false )
-				AppendTransformation(builder, "filter", StringHelper.GI(clauses.Having));
+				AppendTransformation(builder, "filter", StringHelper.UrlEncode(clauses.Having));
 
 			val = builder.ToString();
 			return(val);
@@ -236,7 +236,7 @@ namespace ODataProvider {
 			bool hasCount = false;
 			bool hasOther = false;
 			foreach(EvdeFen.Sql.SqlColumn column in statement.GetColumns())
-				if( (column is EvdeFen.Sql.SqlFormulaColumn)==true && StringHelper.sN( column.GetColumnName(), "count") == true )
+				if( (column is EvdeFen.Sql.SqlFormulaColumn)==true && StringHelper.EqualsIgnoreCase( column.GetColumnName(), "count") == true )
 					hasCount = true;
 				else
 					hasOther = true;
@@ -356,8 +356,8 @@ namespace ODataProvider {
 			if(columnSource.e( column.GetColumnName() ) == false )
 				return;
 			info = columnSource.h(column.GetColumnName());
-			isPseudo = StringHelper.sh(info.GetExtraInfo("IsPseudoColumn"), false);
-			isNavigation = StringHelper.sh(info.GetExtraInfo("other:isnavigation"), false);
+			isPseudo = StringHelper.ToBool(info.GetExtraInfo("IsPseudoColumn"), false);
+			isNavigation = StringHelper.ToBool(info.GetExtraInfo("other:isnavigation"), false);
 
 			// Pseudo columns, navigation columns and columns of joined tables are not added to
 			// this $select.
@@ -475,11 +475,11 @@ namespace ODataProvider {
 			bool found = IsInList( GetAggregateName(formula, null), formulas);
 			
 			// COUNT(DISTINCT x) is supported when countdistinct is.
-			if( (found == false && (StringHelper.sN( "count", formula.GetColumnName()) == true && formula.GetParameters().Size() == 1 && (formula.GetParameters().Get(0) is EvdeFen.Sql.SqlFormulaColumn) == true && 
-				StringHelper.sN( "distinct", ((EvdeFen.Sql.SqlFormulaColumn)formula.GetParameters().Get(0)).GetColumnName()) == true)))
+			if( (found == false && (StringHelper.EqualsIgnoreCase( "count", formula.GetColumnName()) == true && formula.GetParameters().Size() == 1 && (formula.GetParameters().Get(0) is EvdeFen.Sql.SqlFormulaColumn) == true && 
+				StringHelper.EqualsIgnoreCase( "distinct", ((EvdeFen.Sql.SqlFormulaColumn)formula.GetParameters().Get(0)).GetColumnName()) == true)))
 			{
 				foreach(string entry in formulas)
-					if( StringHelper.sN( entry, "countdistinct") == true ) {
+					if( StringHelper.EqualsIgnoreCase( entry, "countdistinct") == true ) {
 						found = true;
 						break;
 					}
@@ -491,7 +491,7 @@ namespace ODataProvider {
 		private static bool IsInList(string value, string[] list) {
 			bool found = false;
 			foreach(string entry in list) {
-				if( StringHelper.sN( value, entry) == true ) {
+				if( StringHelper.EqualsIgnoreCase( value, entry) == true ) {
 					found = true;
 					break;
 				}
@@ -549,7 +549,7 @@ namespace ODataProvider {
 			else
 			{
 				// Ignore navigation columns.
-				if(StringHelper.sh(column.GetExtraInfo("other:isnavigation"), false) == false)
+				if(StringHelper.ToBool(column.GetExtraInfo("other:isnavigation"), false) == false)
 					ODataRequestBuilder.AppendUniqueItem(name, select, appended);
 			}
 		}
@@ -588,14 +588,14 @@ namespace ODataProvider {
 
 				// Collections, navigation properties and columns flagged not sortable are skipped,
 				// leaving ordering to the client.
-				if(StringHelper.sh(info.GetExtraInfo("other:iscollection"), false) == true || StringHelper.sh(info.GetExtraInfo("other:isnavigation"), false) == true || StringHelper.sh(info.GetExtraInfo("other:supportsorderby"), true) == false)
+				if(StringHelper.ToBool(info.GetExtraInfo("other:iscollection"), false) == true || StringHelper.ToBool(info.GetExtraInfo("other:isnavigation"), false) == true || StringHelper.ToBool(info.GetExtraInfo("other:supportsorderby"), true) == false)
 					return(null);
 
 				// Get the column path.
 				string path = GetColumnPath(column, columns, resource);
 				// Paths with the pseudo prefix, and navigation set ordering when no aggregation is
 				// present, are not sent.
-				if( !(navigation && StringHelper.sN( "navigation_set", navigationSet )) && path.StartsWith( "EvdeFen/" ) == false )
+				if( !(navigation && StringHelper.EqualsIgnoreCase( "navigation_set", navigationSet )) && path.StartsWith( "EvdeFen/" ) == false )
 					result = path;
 			}
 			else if(orderSpec.GetExpr() is EvdeFen.Sql.SqlFormulaColumn)
@@ -887,7 +887,7 @@ namespace ODataProvider {
 
 				// Some columns can't be filtered on the server.
 				bool filterable;
-				if( (leftOperand.bbs == null || StringHelper.sh(leftOperand.bbs.GetExtraInfo("other:supportsfilter"), true) ) && (rightOperand.bbs == null || StringHelper.sh(rightOperand.bbs.GetExtraInfo("other:supportsfilter"), true) ))
+				if( (leftOperand.bbs == null || StringHelper.ToBool(leftOperand.bbs.GetExtraInfo("other:supportsfilter"), true) ) && (rightOperand.bbs == null || StringHelper.ToBool(rightOperand.bbs.GetExtraInfo("other:supportsfilter"), true) ))
 					filterable = (!rightOperand.IsCollection && !leftOperand.IsCollection) || !lambdaPrefix.Equals("none");
 				else
 					filterable = false;
@@ -907,7 +907,7 @@ namespace ODataProvider {
 					else 
 					{	
 						// A pseudo filter column compared with a string replaces the filter.
-						if( navigation == false && criteria.GetOperator() == EvdeFen.Sql.ComparisonType.EQUAL && ((leftOperand.g == ColumnProvider.ColumnKind.PseudoColumn && StringHelper.sN("EvdeFen.Filter", leftOperand.C) && rightOperand.g == ColumnProvider.ColumnKind.String) || (rightOperand.g == ColumnProvider.ColumnKind.PseudoColumn && StringHelper.sN("EvdeFen.Filter", rightOperand.C) && leftOperand.g == ColumnProvider.ColumnKind.String)) ) {
+						if( navigation == false && criteria.GetOperator() == EvdeFen.Sql.ComparisonType.EQUAL && ((leftOperand.g == ColumnProvider.ColumnKind.PseudoColumn && StringHelper.EqualsIgnoreCase("EvdeFen.Filter", leftOperand.C) && rightOperand.g == ColumnProvider.ColumnKind.String) || (rightOperand.g == ColumnProvider.ColumnKind.PseudoColumn && StringHelper.EqualsIgnoreCase("EvdeFen.Filter", rightOperand.C) && leftOperand.g == ColumnProvider.ColumnKind.String)) ) {
 							string pseudoName = "";
 							string value = "";
 							if( leftOperand.g == ColumnProvider.ColumnKind.PseudoColumn ) {
@@ -1015,7 +1015,7 @@ namespace ODataProvider {
 					// The enumeration type is taken from an internal type such as
 					// Ns.Color.Edm.Int32 (or after the last '|'), keeping only the part before
 					// ".Edm.", here "Ns.Color".
-					if( (leftOperand.g == ColumnProvider.ColumnKind.Column && leftOperand.bbs != null) && (StringHelper.sh(leftOperand.bbs.GetExtraInfo("other:isenumeration"), false) && leftOperand.Value.IndexOf( ".Edm." ) > -1)) 
+					if( (leftOperand.g == ColumnProvider.ColumnKind.Column && leftOperand.bbs != null) && (StringHelper.ToBool(leftOperand.bbs.GetExtraInfo("other:isenumeration"), false) && leftOperand.Value.IndexOf( ".Edm." ) > -1)) 
 					{
 						enumType = leftOperand.Value;
 
@@ -1024,7 +1024,7 @@ namespace ODataProvider {
 
 						enumType = TextHelper.Substring( enumType, 0, enumType.IndexOf( ".Edm." ));
 					}
-					else if((rightOperand.g == ColumnProvider.ColumnKind.Column && rightOperand.bbs != null) && (StringHelper.sh(rightOperand.bbs.GetExtraInfo("other:isenumeration"), false) && rightOperand.Value.IndexOf( ".Edm." ) > -1)) 
+					else if((rightOperand.g == ColumnProvider.ColumnKind.Column && rightOperand.bbs != null) && (StringHelper.ToBool(rightOperand.bbs.GetExtraInfo("other:isenumeration"), false) && rightOperand.Value.IndexOf( ".Edm." ) > -1)) 
 					{
 						enumType = rightOperand.Value;
 
@@ -1298,7 +1298,7 @@ namespace ODataProvider {
 			val.g = ColumnProvider.ColumnKind.Column;
 			EvdeFen.Sql.ColumnInfo info = ColumnProvider.Z(column.GetColumnName(), columnSource);
 			val.bbs = info;
-			val.IsCollection = StringHelper.sh( info.GetExtraInfo("other:iscollection"), val.IsCollection);
+			val.IsCollection = StringHelper.ToBool( info.GetExtraInfo("other:iscollection"), val.IsCollection);
 			val.Value = info.GetExtraInfo( "other:internaldatatype" );
 			string name = info.GetExtraInfo( "other:internalcolumnname" );
 			if( StringHelper.GD(name) )
@@ -1352,7 +1352,7 @@ namespace ODataProvider {
 			{
 				String name = ResolveExpression(expression, columns, navigation, resource );
 				if(StringHelper.GD(name) == false)
-					list.vQ( ( list.X() > 0 ? "," : "" ) + StringHelper.GI(name) );
+					list.vQ( ( list.X() > 0 ? "," : "" ) + StringHelper.UrlEncode(name) );
 			}
 			string result = null;
 			if(list.X() > 0)
@@ -1470,7 +1470,7 @@ namespace ODataProvider {
 
 			// contains and substringof take their arguments in opposite order. When the SQL name
 			// and the mapped name differ, the two arguments are swapped so the meaning is kept.
-			if( formula.GetParameters().Size() == 2 && (name.Equals("contains") && StringHelper.sN( "substringof", formula.GetColumnName()) || name.Equals("substringof") && StringHelper.sN("contains", formula.GetColumnName())))
+			if( formula.GetParameters().Size() == 2 && (name.Equals("contains") && StringHelper.EqualsIgnoreCase( "substringof", formula.GetColumnName()) || name.Equals("substringof") && StringHelper.EqualsIgnoreCase("contains", formula.GetColumnName())))
 			{
 				this.SerializeArgument( formula.GetParameters().Get(1), argumentTypes[1], builder );
 				builder.vQ(", ");
@@ -1521,13 +1521,13 @@ namespace ODataProvider {
 		private static string GetAggregateName(EvdeFen.Sql.SqlFormulaColumn formula, EvdeFen.Sql.SqlFormulaColumn parent)
 		{
 			string name = formula.GetColumnName();
-			if(StringHelper.sN( formula.GetColumnName(), "avg" ) == true)
+			if(StringHelper.EqualsIgnoreCase( formula.GetColumnName(), "avg" ) == true)
 			{
 				name = "average";
 			}
-			else if(parent == null && StringHelper.sN( formula.GetColumnName(), "count") == true && (formula.GetParameters().Size() == 0 || (formula.GetParameters().Size() == 1 && (formula.GetParameters().Get(0) is EvdeFen.Sql.SqlGeneralColumn ) == true )))
+			else if(parent == null && StringHelper.EqualsIgnoreCase( formula.GetColumnName(), "count") == true && (formula.GetParameters().Size() == 0 || (formula.GetParameters().Size() == 1 && (formula.GetParameters().Get(0) is EvdeFen.Sql.SqlGeneralColumn ) == true )))
 				name = "$count";
-			else if(StringHelper.sN( formula.GetColumnName(), "distinct") == true && parent != null && StringHelper.sN( "count", parent.GetColumnName() ) == true)
+			else if(StringHelper.EqualsIgnoreCase( formula.GetColumnName(), "distinct") == true && parent != null && StringHelper.EqualsIgnoreCase( "count", parent.GetColumnName() ) == true)
 				name = "countdistinct";
 			string result = name.ToLower();
 			
@@ -1567,7 +1567,7 @@ namespace ODataProvider {
 
 			bool flag = false;
 			foreach(String entry in FunctionNames)
-				if( StringHelper.sN( entry, name) == true )
+				if( StringHelper.EqualsIgnoreCase( entry, name) == true )
 				{
 					flag = true;
 					break;
@@ -1700,7 +1700,7 @@ namespace ODataProvider {
 				
 				type = type.ToLower();
 				// Must equal decimal or double, default is Double.
-				if(StringHelper.sN( type, "edm.double") == false && StringHelper.sN( type, "edm.decimal") == false )
+				if(StringHelper.EqualsIgnoreCase( type, "edm.double") == false && StringHelper.EqualsIgnoreCase( type, "edm.decimal") == false )
 					type = "edm.double";
 			}
 			else if(name.Equals("expr"))
@@ -1727,11 +1727,11 @@ namespace ODataProvider {
 			// Count is always an integer.
 			String type = "edm.int";
 			// COUNT keeps edm.int; the empty branch only prevents falling into the min/max case.
-			if(StringHelper.sN( formula.GetColumnName(), "count") == true)
+			if(StringHelper.EqualsIgnoreCase( formula.GetColumnName(), "count") == true)
 			{
             }
 			// Get min, max, avg,... of parameter expression.
-			else if(StringHelper.sN( "min", formula.GetColumnName() ) == true || StringHelper.sN( "max", formula.GetColumnName() ) == true || StringHelper.sN( "sum", formula.GetColumnName() ) == true || StringHelper.sN( "avg", formula.GetColumnName() ) == true)
+			else if(StringHelper.EqualsIgnoreCase( "min", formula.GetColumnName() ) == true || StringHelper.EqualsIgnoreCase( "max", formula.GetColumnName() ) == true || StringHelper.EqualsIgnoreCase( "sum", formula.GetColumnName() ) == true || StringHelper.EqualsIgnoreCase( "avg", formula.GetColumnName() ) == true)
 			{
 				if(formula.GetParameters().Size() > 0)
 				{
@@ -1746,16 +1746,16 @@ namespace ODataProvider {
 				}
 
 				// For a "sum" take the type that holds the greatest sum.
-				if(StringHelper.sN( "sum", formula.GetColumnName()) == true)
+				if(StringHelper.EqualsIgnoreCase( "sum", formula.GetColumnName()) == true)
 				{
 					// SUM of non-floating types is widened to Int64 to hold larger totals. AVG of
 					// integers gives Double.
-					if(StringHelper.sN( type, "edm.double") == false && StringHelper.sN( type, "edm.decimal") == false)
+					if(StringHelper.EqualsIgnoreCase( type, "edm.double") == false && StringHelper.EqualsIgnoreCase( type, "edm.decimal") == false)
 						type = "edm.int64";
 				}
-				else if(StringHelper.sN( "avg", formula.GetColumnName()) == true)
+				else if(StringHelper.EqualsIgnoreCase( "avg", formula.GetColumnName()) == true)
 				{
-					if(StringHelper.sN( type, "edm.double") == false && StringHelper.sN( type, "edm.decimal") == false)
+					if(StringHelper.EqualsIgnoreCase( type, "edm.double") == false && StringHelper.EqualsIgnoreCase( type, "edm.decimal") == false)
 						type = "edm.double";
 				}
 			}
@@ -1774,7 +1774,7 @@ namespace ODataProvider {
 		{
 			bool result = false;
 			if( columnSource.e( name ) )
-				result = StringHelper.sh(columnSource.h(name).GetExtraInfo("IsPseudoColumn"), result);
+				result = StringHelper.ToBool(columnSource.h(name).GetExtraInfo("IsPseudoColumn"), result);
 
 			return(result);
 		}
@@ -1786,7 +1786,7 @@ namespace ODataProvider {
 			string internalName = ResolveColumnName( name, columnSource);
 			if(internalName.StartsWith("EvdeFen."))
 				result = true;
-			else if(columnSource.e( name) && StringHelper.sh( columnSource.h(name).GetExtraInfo("ispseudocolumn"), false))
+			else if(columnSource.e( name) && StringHelper.ToBool( columnSource.h(name).GetExtraInfo("ispseudocolumn"), false))
 				result = true;
 
 			return(result);
@@ -1892,7 +1892,7 @@ namespace ODataProvider {
 			bool val = true;
 			// ROUND/FLOOR/CEILING and expr fix their own type, so they are not treated as column
 			// typed.
-			if(StringHelper.sN( formula.GetColumnName(), "round" ) == true || StringHelper.sN( formula.GetColumnName(), "floor" ) == true || StringHelper.sN( formula.GetColumnName(), "ceiling" ) == true || StringHelper.sN( formula.GetColumnName(), "expr" ) == true)
+			if(StringHelper.EqualsIgnoreCase( formula.GetColumnName(), "round" ) == true || StringHelper.EqualsIgnoreCase( formula.GetColumnName(), "floor" ) == true || StringHelper.EqualsIgnoreCase( formula.GetColumnName(), "ceiling" ) == true || StringHelper.EqualsIgnoreCase( formula.GetColumnName(), "expr" ) == true)
 				val = false;
 			return(val);
 		}
@@ -1932,7 +1932,7 @@ namespace ODataProvider {
 				if(operatorName.Equals("add") || operatorName.Equals("sub"))
 				{
 					// Favor same size types.
-					if(StringHelper.sN( left.TypeName, right.TypeName))
+					if(StringHelper.EqualsIgnoreCase( left.TypeName, right.TypeName))
 						type = left.TypeName;
 					else
 					{
@@ -1945,14 +1945,14 @@ namespace ODataProvider {
 				} else if(operatorName.Equals("mul")) {
 
 					// Account for decimal types.
-					if(StringHelper.sN( left.TypeName, "Edm.Double") || StringHelper.sN( left.TypeName, "Edm.Decimal"))
+					if(StringHelper.EqualsIgnoreCase( left.TypeName, "Edm.Double") || StringHelper.EqualsIgnoreCase( left.TypeName, "Edm.Decimal"))
 					{
 						// Favor same size types.
-						if(StringHelper.sN( left.TypeName, right.TypeName))
+						if(StringHelper.EqualsIgnoreCase( left.TypeName, right.TypeName))
 							type = left.TypeName;
 						else
 						{
-							if(StringHelper.sN( right.TypeName, "Edm.Double") || StringHelper.sN( right.TypeName, "Edm.Decimal"))
+							if(StringHelper.EqualsIgnoreCase( right.TypeName, "Edm.Double") || StringHelper.EqualsIgnoreCase( right.TypeName, "Edm.Decimal"))
 							{
 								// Favor columns.
 								if(left.IsColumnOperand == true)
@@ -1964,21 +1964,21 @@ namespace ODataProvider {
 							}
 						}
 					} else {
-						if(StringHelper.sN( right.TypeName, "Edm.Double") || StringHelper.sN( right.TypeName, "Edm.Decimal"))
+						if(StringHelper.EqualsIgnoreCase( right.TypeName, "Edm.Double") || StringHelper.EqualsIgnoreCase( right.TypeName, "Edm.Decimal"))
 							type = right.TypeName;
 						else
 							type = EdmTypeMapper.UnifyEdmTypes( left.TypeName, right.TypeName );
 					}
 				} else if(operatorName.Equals("div")) {
 					// Account for decimal types.
-					if(StringHelper.sN( left.TypeName, "Edm.Double") || StringHelper.sN( left.TypeName, "Edm.Decimal"))
+					if(StringHelper.EqualsIgnoreCase( left.TypeName, "Edm.Double") || StringHelper.EqualsIgnoreCase( left.TypeName, "Edm.Decimal"))
 					{
 						// Favor same size types.
-						if(StringHelper.sN( left.TypeName, right.TypeName))
+						if(StringHelper.EqualsIgnoreCase( left.TypeName, right.TypeName))
 							type = left.TypeName;
 						else
 						{
-							if(StringHelper.sN( right.TypeName, "Edm.Double") || StringHelper.sN( right.TypeName, "Edm.Decimal"))
+							if(StringHelper.EqualsIgnoreCase( right.TypeName, "Edm.Double") || StringHelper.EqualsIgnoreCase( right.TypeName, "Edm.Decimal"))
 							{
 								// Favor columns.
 								if(left.IsColumnOperand == true)
@@ -1990,14 +1990,14 @@ namespace ODataProvider {
 							}
 						}
 					} else {
-						if(StringHelper.sN( right.TypeName, "Edm.Double") || StringHelper.sN( right.TypeName, "Edm.Decimal"))
+						if(StringHelper.EqualsIgnoreCase( right.TypeName, "Edm.Double") || StringHelper.EqualsIgnoreCase( right.TypeName, "Edm.Decimal"))
 							type = right.TypeName;
 						else
 							type = "Edm.Double";
 					}
 				} else if(operatorName.Equals("mod")) {
 					// Must be integer.
-					if(StringHelper.sN( left.TypeName, "Edm.Double") || StringHelper.sN( left.TypeName, "Edm.Decimal"))
+					if(StringHelper.EqualsIgnoreCase( left.TypeName, "Edm.Double") || StringHelper.EqualsIgnoreCase( left.TypeName, "Edm.Decimal"))
 						type = "Edm.Int32";
 					else
 						type = left.TypeName;
@@ -2203,7 +2203,7 @@ namespace ODataProvider {
 								builder.vQ( first ? "" : "," ).vQ(name).vQ("=").vQ(ODataFormatter.FormatLiteralOptions(type, this.ColumnMap.e(key), version, "", encode, dateFormat, dateTimeFormat, dateTimeOffsetFormat, root, true));
 							else
 								// name=value
-								pairs[count++] = StringHelper.GI(name) + "=" + ODataFormatter.FormatLiteralOptions(type, this.ColumnMap.e(key), version, "", encode, dateFormat, dateTimeFormat, dateTimeOffsetFormat, root, true);
+								pairs[count++] = StringHelper.UrlEncode(name) + "=" + ODataFormatter.FormatLiteralOptions(type, this.ColumnMap.e(key), version, "", encode, dateFormat, dateTimeFormat, dateTimeOffsetFormat, root, true);
 						}
 						else
 							// value

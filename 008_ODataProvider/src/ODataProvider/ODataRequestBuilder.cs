@@ -316,11 +316,11 @@ namespace ODataProvider {
 									flag = this.SortBinds;
 									if ( !flag )
 									{
-										builder.vQ(((builder.X() > 1) ? "," : "") + "").vQ(StringHelper.GI(name) + "=" + literal);
+										builder.vQ(((builder.X() > 1) ? "," : "") + "").vQ(StringHelper.UrlEncode(name) + "=" + literal);
 									}
 									else
 									{
-										sorted[sortedCount++] = StringHelper.GI(name) + "=" + literal;
+										sorted[sortedCount++] = StringHelper.UrlEncode(name) + "=" + literal;
 									}
 								}
 								else
@@ -352,7 +352,7 @@ namespace ODataProvider {
 						ColumnInfo[] tableColumns = ColumnProvider.W(this.Context, table.GetCatalogName(), table.GetSchemaName(), table.GetTableName());
 						for ( int index = 0;  (index < tableColumns.Length); index++ ) {
 							ColumnInfo column = tableColumns[index];
-							bool isKey = StringHelper.sh(column.GetExtraInfo("other:internalkey"), false);
+							bool isKey = StringHelper.ToBool(column.GetExtraInfo("other:internalkey"), false);
 							flag = !isKey;
 							if ( !flag )
 							{
@@ -366,7 +366,7 @@ namespace ODataProvider {
 						}
 						for ( int index = 0;  (index < tableColumns.Length); index++ ) {
 							ColumnInfo column = tableColumns[index];
-							bool isKey = StringHelper.sh(column.GetExtraInfo("other:internalkey"), false);
+							bool isKey = StringHelper.ToBool(column.GetExtraInfo("other:internalkey"), false);
 							string name = column.GetExtraInfo("other:internalcolumnname");
 							flag = !StringHelper.GD(name);
 							if ( !flag )
@@ -406,7 +406,7 @@ namespace ODataProvider {
 								flag = keyCount <= 1;
 								if ( !flag )
 								{
-									builder.vQ(StringHelper.GI(name) + "=" + literal);
+									builder.vQ(StringHelper.UrlEncode(name) + "=" + literal);
 								}
 								else
 								{
@@ -500,7 +500,7 @@ namespace ODataProvider {
 			bool flag = dataType.IndexOf(".Edm.") <= 0;
 			if ( !flag )
 			{
-				flag = !StringHelper.sh(column.GetExtraInfo("other:isenumeration"), false);
+				flag = !StringHelper.ToBool(column.GetExtraInfo("other:isenumeration"), false);
 				if ( !flag )
 				{
 					prefix = TextHelper.Substring(dataType, 0, dataType.IndexOf(".Edm."));
@@ -664,7 +664,7 @@ namespace ODataProvider {
 			for ( int responseIndex = 0;  (responseIndex < response.DM(nameKey)); responseIndex++ ) {
 				string responseValue = response.AC(valueKey, responseIndex);
 				for ( int headerIndex = 0;  (headerIndex < request.DM(headerNameKey)); headerIndex++ ) {
-					flag = !StringHelper.sN(responseValue, request.AC(headerNameKey, headerIndex));
+					flag = !StringHelper.EqualsIgnoreCase(responseValue, request.AC(headerNameKey, headerIndex));
 					if ( !flag )
 					{
 						string headerValue = request.AC(headerValueKey, headerIndex);
@@ -674,7 +674,7 @@ namespace ODataProvider {
 							query.vQ(((query.X() > 0) ? "&" : "") + "");
 							query.vQ(response.AC(nameKey, responseIndex));
 							query.vQ("=");
-							query.vQ(StringHelper.GI(headerValue));
+							query.vQ(StringHelper.UrlEncode(headerValue));
 						}
 						else
 						{
@@ -772,7 +772,7 @@ namespace ODataProvider {
 					if (flag == false)
 						continue;
 					ColumnInfo info = columns.h(sqlColumn.GetColumnName());
-					flag = !StringHelper.sh(info.GetExtraInfo("other:isnavigation"), false) && StringHelper.GD(info.GetExtraInfo("other:navigationentityset"));
+					flag = !StringHelper.ToBool(info.GetExtraInfo("other:isnavigation"), false) && StringHelper.GD(info.GetExtraInfo("other:navigationentityset"));
 					if (flag)
 						continue;
 					flag = StringHelper.GD(sqlColumn.GetValueExpr().Evaluate().GetValueAsString("", this.Connection.GetSecondaryCache().O()));
@@ -922,7 +922,7 @@ namespace ODataProvider {
 					}
 					else
 					{
-						group = new ODataRequestBuilder.NavigationGroup(entitySets[position], navProperties[position], StringHelper.sh(collectionFlags[position], false));
+						group = new ODataRequestBuilder.NavigationGroup(entitySets[position], navProperties[position], StringHelper.ToBool(collectionFlags[position], false));
 						group.Items.Add(column);
 						groups.O(navProperties[position], group);
 					}
@@ -961,7 +961,7 @@ namespace ODataProvider {
 			if ( !flag )
 			{
 				CamlStringBuilder reference = new CamlStringBuilder();
-				reference.vQ(baseUrl + "/" + StringHelper.GI(entitySet) + "(");
+				reference.vQ(baseUrl + "/" + StringHelper.UrlEncode(entitySet) + "(");
 				BuilderState[] rows = new[]{this.Context.Qo()};
 				bool first = true;
 				ColumnEnumerator<ColumnMetadata> enumerator = items.b();
@@ -970,7 +970,7 @@ namespace ODataProvider {
 					while ( enumerator.MoveNext() )
 					{
 						ColumnMetadata item = enumerator.Current;
-						reference.vQ((!first ? "," : "") + "" + ((items.G() > 1) ? StringHelper.GI(item.InternalColumnName) + "=" : "") + ODataFormatter.FormatUrlLiteral(item.InternalDataType, item.Caption, version, "", false));
+						reference.vQ((!first ? "," : "") + "" + ((items.G() > 1) ? StringHelper.UrlEncode(item.InternalColumnName) + "=" : "") + ODataFormatter.FormatUrlLiteral(item.InternalDataType, item.Caption, version, "", false));
 						first = false;
 					}
 				}
@@ -1096,7 +1096,7 @@ namespace ODataProvider {
 					flag = StringHelper.GD(info.GetExtraInfo("other:iscollection"));
 					if ( !flag )
 					{
-						column.IsCollection = StringHelper.sh(info.GetExtraInfo("other:iscollection"), false);
+						column.IsCollection = StringHelper.ToBool(info.GetExtraInfo("other:iscollection"), false);
 					}
 					column.IsKey = info.GetIsKey();
 					flag = !column.IsKey;
@@ -1104,7 +1104,7 @@ namespace ODataProvider {
 					{
 						keys.O(column.InternalColumnName, column.Name);
 					}
-					column.IsNavigation = StringHelper.sh(info.GetExtraInfo("other:isnavigation"), false);
+					column.IsNavigation = StringHelper.ToBool(info.GetExtraInfo("other:isnavigation"), false);
 					flag = !column.IsNavigation && (StringHelper.GD(info.GetExtraInfo("other:navproperty")) || !this.BindOnNavigations);
 					if ( !flag )
 					{
@@ -1139,7 +1139,7 @@ namespace ODataProvider {
 			}
 			string[] collectionFlags = flags;
 			for ( int index = 0;  (index < entitySets.Length); index++ ) {
-				string link = this.SerializeNavigationLink(entitySets[index], this.Context, rows, navProperties[index], StringHelper.sh(collectionFlags[index], false), contentType, indent, baseIndent);
+				string link = this.SerializeNavigationLink(entitySets[index], this.Context, rows, navProperties[index], StringHelper.ToBool(collectionFlags[index], false), contentType, indent, baseIndent);
 				flag = builder.X() <= 0 || !contentType.ToLower().Contains("json");
 				if ( !flag )
 				{
@@ -1492,7 +1492,7 @@ namespace ODataProvider {
 				dataType = ODataRequestBuilder.GetDataTypeName(column.GetDataType());
 			}
 			string internalName = column.GetExtraInfo("other:internalcolumnname");
-			bool isCollection = StringHelper.sh(column.GetExtraInfo("other:iscollection"), false);
+			bool isCollection = StringHelper.ToBool(column.GetExtraInfo("other:iscollection"), false);
 			flag = !isCollection;
 			if ( !flag )
 			{
@@ -1518,7 +1518,7 @@ namespace ODataProvider {
 						return;
 					}
 				}
-				flag = StringHelper.sh(column.GetExtraInfo("other:isnavigation"), false) || this.OnlyBindOnNavigations && !StringHelper.GD(column.GetExtraInfo("other:navigationentityset"));
+				flag = StringHelper.ToBool(column.GetExtraInfo("other:isnavigation"), false) || this.OnlyBindOnNavigations && !StringHelper.GD(column.GetExtraInfo("other:navigationentityset"));
 				if ( !flag )
 				{
 					this.RequestData.AI("propertyname#", internalName);
@@ -1542,12 +1542,12 @@ namespace ODataProvider {
 			for ( int index = 0;  (index < list.Length); index++ ) {
 				ColumnInfo column = list[index];
 				string name = column.GetExtraInfo("other:internalcolumnname");
-				flag = StringHelper.GD(name) || name.IndexOf("EvdeFen.") == 0 || StringHelper.sh(column.GetExtraInfo("other:isnavigation"), false);
+				flag = StringHelper.GD(name) || name.IndexOf("EvdeFen.") == 0 || StringHelper.ToBool(column.GetExtraInfo("other:isnavigation"), false);
 				if ( !flag )
 				{
 					name = name.Replace(".", "_");
 					name = name.Replace("/", "_");
-					flag = StringHelper.sN(name, column.GetColumnName());
+					flag = StringHelper.EqualsIgnoreCase(name, column.GetColumnName());
 					if ( !flag )
 					{
 						name = name.ToLower();
@@ -1616,7 +1616,7 @@ namespace ODataProvider {
 			{
 				return false;
 			}
-			bool supportsExpand = StringHelper.sh(connection.GetConnectionProperty("SupportsExpand"), true);
+			bool supportsExpand = StringHelper.ToBool(connection.GetConnectionProperty("SupportsExpand"), true);
 			bool missing = false;
 			ColumnInfo[] list = columns;
 			for ( int index = 0;  (index < list.Length); index++ ) {
@@ -1774,14 +1774,14 @@ namespace ODataProvider {
 				int count = response.DM("odata:header_name");
 				for ( int index = 0;  (index < count); index++ ) {
 					string headerName = response.AC("odata:header_name", index);
-					flag = !StringHelper.GD(connection.GetConnectionProperty("_sapcsrftoken")) || StringHelper.GD(headerName) || !StringHelper.sN(headerName, "X-CSRF-Token");
+					flag = !StringHelper.GD(connection.GetConnectionProperty("_sapcsrftoken")) || StringHelper.GD(headerName) || !StringHelper.EqualsIgnoreCase(headerName, "X-CSRF-Token");
 					if ( !flag )
 					{
 						connection.SetConnectionProperty("_sapcsrftoken", response.AC("odata:header_value", index));
 					}
 					else
 					{
-						flag = !StringHelper.GD(connection.GetConnectionProperty("_sapcookie")) || StringHelper.GD(headerName) || !StringHelper.sN(headerName, "cookies");
+						flag = !StringHelper.GD(connection.GetConnectionProperty("_sapcookie")) || StringHelper.GD(headerName) || !StringHelper.EqualsIgnoreCase(headerName, "cookies");
 						if ( !flag )
 						{
 							connection.SetConnectionProperty("_sapcookie", response.AC("odata:header_value", index));
@@ -1789,7 +1789,7 @@ namespace ODataProvider {
 						else
 						{
 							string version;
-							flag = !StringHelper.GD(connection.GetConnectionProperty("_DetectedODataVersion")) || StringHelper.GD(headerName) || !StringHelper.sN(headerName, "OData-Version");
+							flag = !StringHelper.GD(connection.GetConnectionProperty("_DetectedODataVersion")) || StringHelper.GD(headerName) || !StringHelper.EqualsIgnoreCase(headerName, "OData-Version");
 							if ( !flag )
 							{
 								version = response.AC("odata:header_value", index);
@@ -1802,7 +1802,7 @@ namespace ODataProvider {
 							}
 							else
 							{
-								flag = !StringHelper.GD(connection.GetConnectionProperty("_DetectedODataVersion")) || StringHelper.GD(headerName) || !StringHelper.sN(headerName, "DataServiceVersion");
+								flag = !StringHelper.GD(connection.GetConnectionProperty("_DetectedODataVersion")) || StringHelper.GD(headerName) || !StringHelper.EqualsIgnoreCase(headerName, "DataServiceVersion");
 								if ( !flag )
 								{
 									version = response.AC("odata:header_value", index);
@@ -1864,7 +1864,7 @@ namespace ODataProvider {
 			}
 			catch ( CompileException ex )
 			{
-				bool flag = !this.UseCsrfToken || !StringHelper.WL(ex).Contains("403 Forbidden");
+				bool flag = !this.UseCsrfToken || !StringHelper.GetMessage(ex).Contains("403 Forbidden");
 				if ( !flag )
 				{
 					this.Connection.SetConnectionProperty("_sapcsrftoken", "");
@@ -1886,7 +1886,7 @@ namespace ODataProvider {
 			}
 			catch ( CompileException ex )
 			{
-				bool flag = !this.UseCsrfToken || !StringHelper.WL(ex).Contains("403 Forbidden");
+				bool flag = !this.UseCsrfToken || !StringHelper.GetMessage(ex).Contains("403 Forbidden");
 				if ( !flag )
 				{
 					this.Connection.SetConnectionProperty("_sapcsrftoken", "");

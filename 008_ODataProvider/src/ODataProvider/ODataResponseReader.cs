@@ -40,7 +40,7 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
   public ODataResponseReader(CommandArguments args) {
     base.Context = args;
     SetODataVersion(base.Context.DL("odataversion"));
-    useIdUrl = StringHelper.sh(base.Context.DL("useidurl"), useIdUrl);
+    useIdUrl = StringHelper.ToBool(base.Context.DL("useidurl"), useIdUrl);
     String [] parentIdNames = args.Qt().Do("parentid:*");
     foreach (String name in parentIdNames) {
       // Strips the 9-character "parentid:" prefix, so "parentid:Orders" is stored as "Orders".
@@ -403,7 +403,7 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
       for (int i = 0; i < args.DE("elementmap:path"); i++) {
         nameMap.s("/json/" + args.LQ("elementmap:path", i), args.LQ("elementmap:name", i));
       }
-      if (StringHelper.sh(base.Context.DL("setrepeatnameelementmap"), false)) {
+      if (StringHelper.ToBool(base.Context.DL("setrepeatnameelementmap"), false)) {
         NameValueStore repeatNameMap = new NameValueStore();
         for (int i = 0; i < args.DE("repeatnameelementmap:path"); i++) {
           repeatNameMap.s("/json/" + args.LQ("repeatnameelementmap:path", i), args.LQ("repeatnameelementmap:name", i));

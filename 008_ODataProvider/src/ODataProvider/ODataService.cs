@@ -44,7 +44,7 @@ namespace ODataProvider {
 				TimezoneConversion = Context.DL("ConvertToTimezone");
 			}
 			if (!StringHelper.GD(Context.DL("useidurl"))) {
-				UseIdUrl = StringHelper.sh(Context.DL("useidurl"), UseIdUrl);
+				UseIdUrl = StringHelper.ToBool(Context.DL("useidurl"), UseIdUrl);
 			}
 		}
 
@@ -109,7 +109,7 @@ namespace ODataProvider {
 				AddResponseHeader(rText);
 			}
 			AddODataVersion(rText);
-			outputTables = StringHelper.jk(outputTables, "&apos;", "'");
+			outputTables = StringHelper.Replace(outputTables, "&apos;", "'");
 			string pd = Context.DL("postdata");
 			if (StringHelper.GD(pd))
 				pd = "";
@@ -235,7 +235,7 @@ namespace ODataProvider {
 			}
 			this.AddODataVersion(rText);
 
-			bool allowResourceUrl = StringHelper.sh(Context.DL("allowresourceurl"), false);
+			bool allowResourceUrl = StringHelper.ToBool(Context.DL("allowresourceurl"), false);
 
 			TablesFeedReader rlog = new TablesFeedReader(Context);
 			rlog.SetProcessEntries(getMetaData);
@@ -341,7 +341,7 @@ namespace ODataProvider {
 				if (this.PayloadFormat.Equals("ATOM") || this.PayloadFormat.Equals("XML")) {
 					pd = ODataFormatter.BuildEntryXml("", prefix, "", Context.DL("schemanamespace"), Context.DL("entityname"), PropertyDefinitions, ODataVersion, DateFormat, DateTimeFormat, DateTimeOffsetFormat, TimezoneConversion, "insert");
 				} else {
-					pd = ODataFormatter.BuildJsonEntry("", prefix, "", Context.DL("schemanamespace"), Context.DL("entityname"), PropertyDefinitions, ODataVersion, DateFormat, DateTimeFormat, DateTimeOffsetFormat, StringHelper.sh(Context.DL("excludeType"), false), TimezoneConversion, "insert");
+					pd = ODataFormatter.BuildJsonEntry("", prefix, "", Context.DL("schemanamespace"), Context.DL("entityname"), PropertyDefinitions, ODataVersion, DateFormat, DateTimeFormat, DateTimeOffsetFormat, StringHelper.ToBool(Context.DL("excludeType"), false), TimezoneConversion, "insert");
 				}
 			}
 			
@@ -460,7 +460,7 @@ namespace ODataProvider {
 					// use the "insert" mode.
 					pd = ODataFormatter.BuildEntryXml(outputTables, link, "", Context.DL("schemanamespace"), Context.DL("entityname"), PropertyDefinitions, ODataVersion, DateFormat, DateTimeFormat, DateTimeOffsetFormat, TimezoneConversion, "update");
 				} else {
-					pd = ODataFormatter.BuildJsonEntry("", link, "", Context.DL("schemanamespace"), Context.DL("entityname"), PropertyDefinitions, ODataVersion, DateFormat, DateTimeFormat, DateTimeOffsetFormat, StringHelper.sh(Context.DL("excludeType"), false), TimezoneConversion, "insert");
+					pd = ODataFormatter.BuildJsonEntry("", link, "", Context.DL("schemanamespace"), Context.DL("entityname"), PropertyDefinitions, ODataVersion, DateFormat, DateTimeFormat, DateTimeOffsetFormat, StringHelper.ToBool(Context.DL("excludeType"), false), TimezoneConversion, "insert");
 				}
 			}
 
@@ -552,7 +552,7 @@ namespace ODataProvider {
 
 			bool continueOnError = false;
 			if (!StringHelper.GD(Context.DL("continueonerror"))) {
-				continueOnError = StringHelper.sh(Context.DL("continueonerror"), false);
+				continueOnError = StringHelper.ToBool(Context.DL("continueonerror"), false);
 			}
 
 			AddODataVersion(rText);
@@ -651,7 +651,7 @@ namespace ODataProvider {
 			AddODataVersion(rText);
 
 			//And POST DATA
-			url = StringHelper.jk(url, "&apos;", "'");
+			url = StringHelper.Replace(url, "&apos;", "'");
 			string pd = Context.DL("postdata");
 			if (StringHelper.GD(pd))
 				pd = "";
@@ -823,7 +823,7 @@ namespace ODataProvider {
 					queryString = queryString + "?" + Context.DL("customurlparams");
 				}
 			} else if (querytype.Equals("insert")) {
-				queryString = outputTables + StringHelper.GI(Context.DL("entityset"));
+				queryString = outputTables + StringHelper.UrlEncode(Context.DL("entityset"));
 				if (!StringHelper.GD(Context.DL("customurlparams"))) {
 					queryString = queryString + "?" + Context.DL("customurlparams");
 				}
@@ -843,7 +843,7 @@ namespace ODataProvider {
 						if (expandClause.StartsWith("Inline")) {
 							//Don't need the first term in the expand clause - it has already been checked
 							expandClause = TextHelper.Substring(expandClause, 6, expandClause.Length);
-							expandClause = StringHelper.jk(expandClause, ",Inline", "");
+							expandClause = StringHelper.Replace(expandClause, ",Inline", "");
 						}
 					}
 
@@ -860,7 +860,7 @@ namespace ODataProvider {
 								throw new ClientException("Either specify a directurl, or enter the entityset and url to the Odata services file.");
 							}
 
-							prefix = outputTables + StringHelper.GI(Context.DL("entityset"));
+							prefix = outputTables + StringHelper.UrlEncode(Context.DL("entityset"));
 						}
 
 						// Count-only targets "{entityset}/$count" and, below, leaves out orderby,
@@ -891,34 +891,34 @@ namespace ODataProvider {
 						//if select was set and is not null
 						if (!StringHelper.GD(Context.DL("select"))) {
 							//This is a workaround to address the limitations of having long URLs
-							if (Context.DL("select").Length < StringHelper.ss(Context.DL("maxselectlength"), 1000)) {
-								prefix = prefix + "$select=" + StringHelper.GI(StringHelper.jk(Context.DL("select"), " ", "")) + "&";
+							if (Context.DL("select").Length < StringHelper.ToInt(Context.DL("maxselectlength"), 1000)) {
+								prefix = prefix + "$select=" + StringHelper.UrlEncode(StringHelper.Replace(Context.DL("select"), " ", "")) + "&";
 							}
 						}
 
 						//if filter was set and is not null
 						if (!StringHelper.GD(Context.DL("filter"))) {
-							prefix = prefix + "$filter=" + StringHelper.GI(Context.DL("filter")) + "&";
+							prefix = prefix + "$filter=" + StringHelper.UrlEncode(Context.DL("filter")) + "&";
 						}
 
 						//if orderby was set and is not null
 						if (!StringHelper.GD(Context.DL("orderby")) && !count.ToLower().Equals("countonly")) {
-							prefix = prefix + "$orderby=" + StringHelper.GI(Context.DL("orderby")) + "&";
+							prefix = prefix + "$orderby=" + StringHelper.UrlEncode(Context.DL("orderby")) + "&";
 						}
 
 						//if skip was set and is not null
 						if (!StringHelper.GD(Context.DL("skip")) && !count.ToLower().Equals("countonly")) {
-							prefix = prefix + "$skip=" + StringHelper.GI(StringHelper.jk(Context.DL("skip"), " ", "")) + "&";
+							prefix = prefix + "$skip=" + StringHelper.UrlEncode(StringHelper.Replace(Context.DL("skip"), " ", "")) + "&";
 						}
 
 						//if top was set and is not null
 						if (!StringHelper.GD(Context.DL("top")) && !count.ToLower().Equals("countonly")) {
-							prefix = prefix + "$top=" + StringHelper.GI(StringHelper.jk(Context.DL("top"), " ", "")) + "&";
+							prefix = prefix + "$top=" + StringHelper.UrlEncode(StringHelper.Replace(Context.DL("top"), " ", "")) + "&";
 						}
 					}
 					//Expand clause valid even if using idtype search method
 					if (!StringHelper.GD(expandClause) && !count.ToLower().Equals("countonly")) {
-						prefix = prefix + "$expand=" + StringHelper.GI(expandClause) + "&";
+						prefix = prefix + "$expand=" + StringHelper.UrlEncode(expandClause) + "&";
 					}
 
 					//Other URL params if needed - make sure it starts with a &
@@ -957,7 +957,7 @@ namespace ODataProvider {
 			// SharePoint Online writes need a form digest: "/_api/contextinfo" is requested, and
 			// its FormDigestValue is sent as X-RequestDigest. The request URL is restored before
 			// the real call.
-			if (StringHelper.sh(Context.DL("usesponlineauth"), false) && url.IndexOf("/_api/") > -1) {				
+			if (StringHelper.ToBool(Context.DL("usesponlineauth"), false) && url.IndexOf("/_api/") > -1) {				
 				string cutIndex = TextHelper.Substring(url, 0, url.IndexOf("/_api/") + 6);
 				string origUrl = rText.eY();
 				rText.iO(cutIndex + "contextinfo");
@@ -993,7 +993,7 @@ namespace ODataProvider {
 					// asked.
 					rText.W("Authorization", OAuthFlow.BuildSignedUrl(rauto, "POST", oDataConnectionString));
 					if (restVerb.Equals("GET")) {
-						bool tokenToLower = StringHelper.sh(Context.DL("UseLowerCaseForBearerToken"), false);
+						bool tokenToLower = StringHelper.ToBool(Context.DL("UseLowerCaseForBearerToken"), false);
 						string tokenString = OAuthFlow.BuildSignedUrl(rauto, "GET", oDataConnectionString);
 						if (tokenToLower && tokenString.StartsWith("Bearer")) {
 							tokenString = "b" + TextHelper.Substring(tokenString, 1);
@@ -1007,7 +1007,7 @@ namespace ODataProvider {
 				bot.SetRequestBody(postdata);
 				
 				if (rlog != null) {
-					if (StringHelper.sh(Context.DL("addHeadersToOutput"), false)) {
+					if (StringHelper.ToBool(Context.DL("addHeadersToOutput"), false)) {
 						//add the header information to the connection's output
 						rlog.tv(true);
 						rlog.tJ(bot);
@@ -1034,19 +1034,19 @@ namespace ODataProvider {
 				// A 404 on an id request, or a message matching any "keynotfoundmessage", is
 				// raised as ConnectorFaultException; other compile errors are rethrown.
 				if (bot != null && bot.GetStatusCode() == 404 && "id".Equals(keyoutput)) {
-					throw new ConnectorFaultException(StringHelper.WL(ex));
+					throw new ConnectorFaultException(StringHelper.GetMessage(ex));
 				}
 				//search for other keyNotFoundExceptions
 				for (int k = 0; k < this.Context.DE("keynotfoundmessage"); k++) {
 					string msg = Context.LQ("keynotfoundmessage", k);
-					if (!StringHelper.GD(msg) && StringHelper.jW(StringHelper.WL(ex), msg, true)) {
-						throw new ConnectorFaultException(StringHelper.WL(ex));
+					if (!StringHelper.GD(msg) && StringHelper.jW(StringHelper.GetMessage(ex), msg, true)) {
+						throw new ConnectorFaultException(StringHelper.GetMessage(ex));
 					}
 				}
 				throw ex;
 				
 			} catch (System.Exception e) {
-				string exmsg = StringHelper.WL(e);
+				string exmsg = StringHelper.GetMessage(e);
 				 
 				// An "Interrupted." error is swallowed, and the partial ResponseBuffer is
 				// returned.
@@ -1195,7 +1195,7 @@ namespace ODataProvider {
 
 		/// <param name="rText"></param>
 		private void AddResponseHeader(HttpRequest rText) {
-			if (StringHelper.sh(Context.DL("appendAcceptHeader"), true)) {
+			if (StringHelper.ToBool(Context.DL("appendAcceptHeader"), true)) {
 				if (this.PayloadFormat.Equals("ATOM") || this.PayloadFormat.Equals("XML")) {
 					rText.W("accept", "application/atom+xml,application/atomsvc+xml,application/xml");
 				} else {
@@ -1266,11 +1266,11 @@ namespace ODataProvider {
 
 		protected internal void WriteLog(int logLevel, string message) {
 			// Logging needs both a log file and a verbosity at least as high as the message level.
-			if (StringHelper.GD(Context.DL("logfile")) || StringHelper.GD(Context.DL("verbosity")) || StringHelper.ss(Context.DL("verbosity"), 1) < logLevel) {
+			if (StringHelper.GD(Context.DL("logfile")) || StringHelper.GD(Context.DL("verbosity")) || StringHelper.ToInt(Context.DL("verbosity"), 1) < logLevel) {
 				return;
 			}
 			Logger nlog = Logger.V(Context.DL("logfile"));
-			nlog.a(StringHelper.ss(Context.DL("verbosity"), 1), message);
+			nlog.a(StringHelper.ToInt(Context.DL("verbosity"), 1), message);
 
 		}
 

@@ -28,9 +28,9 @@ namespace ODataProvider {
           }
           ExecuteInsert(args, ColumnMap, new DeleteOperation(), EntitySetName, "", EntityKind, "update");
         } catch (CompileException ex) {
-          condition = !StringHelper.WL(ex).Contains("Resource not found for the segment") && !StringHelper.WL(ex).Contains("The specified entity does not exist.") && !StringHelper.WL(ex).Contains("Resource could not be discovered.") && !StringHelper.WL(ex).Contains("Id is malformed.");
+          condition = !StringHelper.GetMessage(ex).Contains("Resource not found for the segment") && !StringHelper.GetMessage(ex).Contains("The specified entity does not exist.") && !StringHelper.GetMessage(ex).Contains("Resource could not be discovered.") && !StringHelper.GetMessage(ex).Contains("Id is malformed.");
           if (!condition) {
-            throw new ConnectorFaultException(StringHelper.WL(ex));
+            throw new ConnectorFaultException(StringHelper.GetMessage(ex));
           }
           throw ex;
         }
@@ -86,7 +86,7 @@ namespace ODataProvider {
       condition = !StringHelper.GD(HttpMethod);
       if (!condition) { HttpMethod = GetODataVersionNumber() >= 3 ? "PATCH" : "PUT"; }
       condition = StringHelper.GD(Connection.GetConnectionProperty("UpdateHTTPMethod"));
-      if (!condition) { HttpMethod = StringHelper.GT(Connection.GetConnectionProperty("UpdateHTTPMethod")); }
+      if (!condition) { HttpMethod = StringHelper.ToUpperCase(Connection.GetConnectionProperty("UpdateHTTPMethod")); }
       if (result.Length > 0) {
         string[] keyArr = result[0].Do("*");
         for (int i = 0; i < result.Length; i++) {

@@ -14,25 +14,25 @@ namespace ODataProvider {
             SsoAuthenticator.ConfigureSsoCookie(this.Connection, args, this.RequestData);
             string operationName = args.DL("operationName");
             // Both getting and refreshing an OAuth access token go to the same request operation.
-            bool flag = !StringHelper.sN(operationName, "GetOAuthAccessToken");
+            bool flag = !StringHelper.EqualsIgnoreCase(operationName, "GetOAuthAccessToken");
             if (!flag) {
                 args.LJ((ConnectionCommandBase)new UrlOAuthRequestOperation(), this.RequestData);
             } else {
-                flag = !StringHelper.sN(operationName, "GetOAuthAuthorizationURL");
+                flag = !StringHelper.EqualsIgnoreCase(operationName, "GetOAuthAuthorizationURL");
                 if (!flag) {
                     args.LJ((ConnectionCommandBase)new UrlOAuthSessionOperation(), this.RequestData);
                 } else {
-                    flag = !StringHelper.sN(operationName, "RefreshOAuthAccessToken");
+                    flag = !StringHelper.EqualsIgnoreCase(operationName, "RefreshOAuthAccessToken");
                     if (!flag) {
                         args.LJ((ConnectionCommandBase)new UrlOAuthRequestOperation(), this.RequestData);
                     } else {
-                        flag = !StringHelper.sN(operationName, "DownloadDocument");
+                        flag = !StringHelper.EqualsIgnoreCase(operationName, "DownloadDocument");
                         if (!flag) {
                             args.LJ((ConnectionCommandBase)new LibraryDocumentDownloadOperation(), this.RequestData);
                         } else {
                             // Documents and attachments use different download operations, and
                             // both receive the request data with the SSO cookie set above.
-                            flag = !StringHelper.sN(operationName, "DownloadAttachment");
+                            flag = !StringHelper.EqualsIgnoreCase(operationName, "DownloadAttachment");
                             if (!flag) {
                                 args.LJ((ConnectionCommandBase)new SiteFileDownloadOperation(), this.RequestData);
                             }

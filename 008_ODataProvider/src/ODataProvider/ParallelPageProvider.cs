@@ -298,7 +298,7 @@ namespace ODataProvider {
 		}
 	}
 	private void LogError(Exception p) {
-		R.WriteLog("Error: " + StringHelper.WL(p), 0);
+		R.WriteLog("Error: " + StringHelper.GetMessage(p), 0);
 	}
 	private void CountPage(PageSlot p) {
 		// When there is no next token and M is positive, the page is logged but its rows are not

@@ -38,7 +38,7 @@ namespace ODataProvider {
 	/// </summary>
 	protected internal static int ParseIntOrDefault(String r, int n) {
 		try {
-			return StringHelper.ss(r, n);
+			return StringHelper.ToInt(r, n);
 		} catch (Exception) {
 			return n;
 		}

@@ -30,13 +30,13 @@ namespace ODataProvider{
 			aliasMap = null;
 
 			try{
-				supportsFormulas = StringHelper.sh(bdk.GetConnectionProperty("SupportsFormulas"), supportsFormulas);
+				supportsFormulas = StringHelper.ToBool(bdk.GetConnectionProperty("SupportsFormulas"), supportsFormulas);
 				TableInfo c = ColumnProvider.t(bdk, null, null, sqlTable.GetName(), true, false);
 				tableKind = c.GetExtraInfo("other:TableKind");
 				tableHref = c.GetExtraInfo("other:TableHref");
-				supportsOffset = StringHelper.sh(c.GetExtraInfo("other:SupportsOffset"), supportsOffset);
+				supportsOffset = StringHelper.ToBool(c.GetExtraInfo("other:SupportsOffset"), supportsOffset);
 				if(supportsOffset){
-					supportsOffset = !StringHelper.sh(bdk.GetConnectionProperty("UseClientSidePaging"), false);
+					supportsOffset = !StringHelper.ToBool(bdk.GetConnectionProperty("UseClientSidePaging"), false);
 				}
 				tableMetadata = ColumnProvider.Y(bdk, b.GetTable().GetCatalog(), b.GetTable().GetSchema(), b.GetTable().GetName());
 				tableDetails = ColumnProvider.t(bdk, b.GetTable().GetCatalog(), b.GetTable().GetSchema(), b.GetTable().GetName(), true, false);
@@ -84,12 +84,12 @@ namespace ODataProvider{
 					translator.SetInlineFormulas(supportsFormulas);
 					translator.SetUseContainsLike(expandAll);
 					string y = this.tableKind;
-					bool foundNavSets = StringHelper.sN(y, "navigation_set") || StringHelper.sN(y, "navigation_single");
+					bool foundNavSets = StringHelper.EqualsIgnoreCase(y, "navigation_set") || StringHelper.EqualsIgnoreCase(y, "navigation_single");
 					translator.SetUseCollectionProjection(foundNavSets);
 					translator.SetColumnSource(tableMetadata);
 					translator.SetODataVersion("4.0");
 					translator.SetLambdaPrefix(SearchMode);
-					bool useResourceName = foundNavSets && ODataRequestBuilder.ValidateKeyColumns(tableMetadata.W(), bdk, new StringDictionary<string, ColumnMetadata>(), statement, StringHelper.sh(tableDetails.GetExtraInfo("other:ParentIsSingle"), false));
+					bool useResourceName = foundNavSets && ODataRequestBuilder.ValidateKeyColumns(tableMetadata.W(), bdk, new StringDictionary<string, ColumnMetadata>(), statement, StringHelper.ToBool(tableDetails.GetExtraInfo("other:ParentIsSingle"), false));
 					if (useResourceName)
 					{
 						translator.SetResourceName(TextHelper.Substring(tableHref, tableHref.LastIndexOf('/') + 1));
@@ -139,7 +139,7 @@ namespace ODataProvider{
 				return false;
 			}
 			bool flag = true;
-			flag = (flag && b is SqlFormulaColumn && (isSupported || hasCountSupport || StringHelper.sN("count", b.GetColumnName())));
+			flag = (flag && b is SqlFormulaColumn && (isSupported || hasCountSupport || StringHelper.EqualsIgnoreCase("count", b.GetColumnName())));
 			if (flag)
 			{
 				SqlFormulaColumn sqlFormulaColumn = (SqlFormulaColumn)b;
@@ -155,14 +155,14 @@ namespace ODataProvider{
 					isComplete = false;
 				}
 
-				bool flag4 = !flag && StringHelper.sN(sqlFormulaColumn.GetColumnName(), "count") && (sqlFormulaColumn.GetParameters().Size() == 0 || sqlFormulaColumn.GetParameters().Size() == 1 && sqlFormulaColumn.GetParameters().Get(0) is SqlGeneralColumn);
+				bool flag4 = !flag && StringHelper.EqualsIgnoreCase(sqlFormulaColumn.GetColumnName(), "count") && (sqlFormulaColumn.GetParameters().Size() == 0 || sqlFormulaColumn.GetParameters().Size() == 1 && sqlFormulaColumn.GetParameters().Get(0) is SqlGeneralColumn);
 				if (flag4)
 				{
 					flag = true;
 				}
 				else
 				{
-					bool flag5 = flag && StringHelper.sN(sqlFormulaColumn.GetColumnName(), "count") && tableKind.Equals("navigation_set");
+					bool flag5 = flag && StringHelper.EqualsIgnoreCase(sqlFormulaColumn.GetColumnName(), "count") && tableKind.Equals("navigation_set");
 					if (flag5)
 					{
 						flag = false;
@@ -240,7 +240,7 @@ namespace ODataProvider{
 			{
 				num = bdh;
 				try{
-					num = num && !StringHelper.sh(bdk.GetConnectionProperty("UseClientSidePaging"), false);
+					num = num && !StringHelper.ToBool(bdk.GetConnectionProperty("UseClientSidePaging"), false);
 					if (num && ("navigation_set".Equals(tableKind) || "navigation_single".Equals(tableKind)))
 					{
 						num = false;

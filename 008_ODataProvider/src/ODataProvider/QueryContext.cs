@@ -106,7 +106,7 @@ namespace ODataProvider {
         /// </summary>
         private static bool getConnectionBooleanProperty(IDataConnection conn, String name) {
             try {
-                return StringHelper.sh(conn.GetConnectionProperty(name), false);
+                return StringHelper.ToBool(conn.GetConnectionProperty(name), false);
             } catch (System.Exception) {
                 return false;
             }
@@ -118,7 +118,7 @@ namespace ODataProvider {
         /// </summary>
         private static int getIntConnectionProperty(IDataConnection conn, String name) {
             try {
-                return StringHelper.ss(conn.GetConnectionProperty(name), 0);
+                return StringHelper.ToInt(conn.GetConnectionProperty(name), 0);
             } catch (System.Exception) {
                 return 0;
             }

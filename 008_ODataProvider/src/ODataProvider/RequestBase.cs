@@ -100,7 +100,7 @@ internal abstract class RequestBase : ProtocolBase
 				}
 				builder.vQ(key);
 				builder.vQ("=");
-				builder.vQ(StringHelper.GI((string)values.r(key)));
+				builder.vQ(StringHelper.UrlEncode((string)values.r(key)));
 			}
 			result = builder.ToString();
 			return result;
@@ -229,10 +229,10 @@ internal abstract class RequestBase : ProtocolBase
 			if (!StringHelper.GD(args.DL("verbosity")))
 			{
 				LogFile = args.DL("logfile");
-				Verbosity = StringHelper.ss(args.DL("verbosity"), 1);
+				Verbosity = StringHelper.ToInt(args.DL("verbosity"), 1);
 				ConnectionId = args.DL("connectionid");
 			}
-			UseManagedSecurityApi = StringHelper.sh(args.DL("UseManagedSecurityAPI"), false);
+			UseManagedSecurityApi = StringHelper.ToBool(args.DL("UseManagedSecurityAPI"), false);
 		}
 		public void AddFormField(string name, string value)
 		{

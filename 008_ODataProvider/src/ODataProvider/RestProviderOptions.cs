@@ -15,8 +15,8 @@ namespace ODataProvider {
     }
 
     protected internal override string GetSchemaName() {
-      // The schema comes from the "schema" connection property as passed through StringHelper.GO.
-      return StringHelper.GO(GetDataConnection().GetConnectionProperty("schema"));
+      // The schema comes from the "schema" connection property as passed through StringHelper.ToLowerCase.
+      return StringHelper.ToLowerCase(GetDataConnection().GetConnectionProperty("schema"));
     }
   }
 }

@@ -66,13 +66,13 @@ namespace ODataProvider
 			switch (state)
 			{
 				case 0:
-					if (StringHelper.sN(name, "json"))
+					if (StringHelper.EqualsIgnoreCase(name, "json"))
 					{
 						next = 1;
 					}
 					break;
 				case 1:
-					if (StringHelper.sN(name, "error"))
+					if (StringHelper.EqualsIgnoreCase(name, "error"))
 					{
 						next = 18;
 					}
@@ -80,7 +80,7 @@ namespace ODataProvider
 					{
 						// When topLevel is set it overrides the "d" match, so every root child is
 						// treated as an entry.
-						if (StringHelper.sN(name, "d"))
+						if (StringHelper.EqualsIgnoreCase(name, "d"))
 						{
 							next = 17;
 						}
@@ -92,19 +92,19 @@ namespace ODataProvider
 					}
 					break;
 				case 17:
-					if (StringHelper.sN(name, "results"))
+					if (StringHelper.EqualsIgnoreCase(name, "results"))
 					{
 						next = 33;
 					}
 					break;
 				case 18:
-					if (StringHelper.sN(name, "message"))
+					if (StringHelper.EqualsIgnoreCase(name, "message"))
 					{
 						next = 34;
 					}
 					else
 					{
-						if (StringHelper.sN(name, "code"))
+						if (StringHelper.EqualsIgnoreCase(name, "code"))
 						{
 							next = 35;
 						}
@@ -123,7 +123,7 @@ namespace ODataProvider
 					next = 50;
 					break;
 				case 49:
-					if (StringHelper.sN(name, "__metadata"))
+					if (StringHelper.EqualsIgnoreCase(name, "__metadata"))
 					{
 						next = 65;
 					}
@@ -136,7 +136,7 @@ namespace ODataProvider
 					next = 81;
 					break;
 				case 66:
-					if (StringHelper.sN(name, "__metadata"))
+					if (StringHelper.EqualsIgnoreCase(name, "__metadata"))
 					{
 						next = 82;
 						if (nestedEntry == null)
@@ -146,7 +146,7 @@ namespace ODataProvider
 							nestedEntry = new ParsedEntry();
 						}
 					}
-					else if (StringHelper.sN(name, "__deferred"))
+					else if (StringHelper.EqualsIgnoreCase(name, "__deferred"))
 					{
 						next = 84;
 						if (nestedEntry == null)
@@ -154,7 +154,7 @@ namespace ODataProvider
 							nestedEntry = new ParsedEntry();
 						}
 					}
-					else if (StringHelper.sN(name, "results"))
+					else if (StringHelper.EqualsIgnoreCase(name, "results"))
 					{
 						if (nestedEntry == null)
 						{
@@ -202,7 +202,7 @@ namespace ODataProvider
 		/// </summary>
 		protected internal void HandleValue(int state, string name, string value)
 		{
-			if (StringHelper.sN("null", value))
+			if (StringHelper.EqualsIgnoreCase("null", value))
 			{
 				value = null;
 			}
@@ -215,13 +215,13 @@ namespace ODataProvider
 				case 1:
 					break;
 				case 35:
-					if (StringHelper.sN("code", name))
+					if (StringHelper.EqualsIgnoreCase("code", name))
 					{
 						errorCode = value;
 					}
 					break;
 				case 50:
-					if (StringHelper.sN("value", name))
+					if (StringHelper.EqualsIgnoreCase("value", name))
 					{
 						errorMessage = value;
 					}
@@ -240,15 +240,15 @@ namespace ODataProvider
 					switch (state)
 					{
 						case 81:
-							if (StringHelper.sN("id", name))
+							if (StringHelper.EqualsIgnoreCase("id", name))
 							{
 								currentEntry.id = value;
 							}
-							else if (StringHelper.sN("uri", name))
+							else if (StringHelper.EqualsIgnoreCase("uri", name))
 							{
 								currentEntry.uri = value;
 							}
-							else if (StringHelper.sN("type", name))
+							else if (StringHelper.EqualsIgnoreCase("type", name))
 							{
 								currentEntry.type = value;
 							}
@@ -280,21 +280,21 @@ namespace ODataProvider
 							}
 							break;
 						case 97:
-							if (StringHelper.sN("id", name))
+							if (StringHelper.EqualsIgnoreCase("id", name))
 							{
 								nestedEntry.id = value;
 							}
-							else if (StringHelper.sN("uri", name))
+							else if (StringHelper.EqualsIgnoreCase("uri", name))
 							{
 								nestedEntry.editUri = value;
 							}
-							else if (StringHelper.sN("type", name))
+							else if (StringHelper.EqualsIgnoreCase("type", name))
 							{
 								nestedEntry.type = value;
 							}
 							break;
 						case 98:
-							if (StringHelper.sN("uri", name))
+							if (StringHelper.EqualsIgnoreCase("uri", name))
 							{
 								nestedEntry.editUri = value;
 							}
@@ -360,7 +360,7 @@ namespace ODataProvider
 					// Only the first parse failure is kept, so later errors cannot hide the cause.
 					if (StringHelper.GD(parser.errorMessage))
 					{
-						parser.errorMessage = StringHelper.Uo("The XML could not be parsed: {0}", new string[] { StringHelper.WL(ex) });
+						parser.errorMessage = StringHelper.Uo("The XML could not be parsed: {0}", new string[] { StringHelper.GetMessage(ex) });
 					}
 				}
 				// The text buffer is cleared after every element end, so text never carries over
@@ -393,7 +393,7 @@ namespace ODataProvider
 				{
 					if (StringHelper.GD(parser.errorMessage))
 					{
-						parser.errorMessage = StringHelper.Uo("The XML could not be parsed: {0}", new string[] { StringHelper.WL(ex) });
+						parser.errorMessage = StringHelper.Uo("The XML could not be parsed: {0}", new string[] { StringHelper.GetMessage(ex) });
 					}
 				}
 			}

@@ -41,7 +41,7 @@ namespace ODataProvider
         protected internal override string GetPropertyValue(SchemaInfo a, string b)
         {
             string str = "";
-            if (StringHelper.sN("CatalogName", b))
+            if (StringHelper.EqualsIgnoreCase("CatalogName", b))
             {
                 return a.GetCatalogName();
             }

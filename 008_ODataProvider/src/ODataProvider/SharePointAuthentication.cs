@@ -8,7 +8,7 @@ namespace ODataProvider{
 			BuilderState cdf = b.ExtractResult(a);
 			IDataConnection dataConnection = (IDataConnection)a.DD("connection");
 			AzureADOAuth oauth = new AzureADOAuth(this.ResolveClientKey(dataConnection, b), cdf);
-			bool flag = !StringHelper.GD(dataConnection.GetConnectionProperty("OAuthGrantType")) && StringHelper.sN(dataConnection.GetConnectionProperty("OAuthGrantType"), "CLIENT");
+			bool flag = !StringHelper.GD(dataConnection.GetConnectionProperty("OAuthGrantType")) && StringHelper.EqualsIgnoreCase(dataConnection.GetConnectionProperty("OAuthGrantType"), "CLIENT");
 			if (!flag)
 			{
 				oauth.EncryptedClientId = b.GetSecretSalt();
@@ -94,7 +94,7 @@ namespace ODataProvider{
 			BuilderState cdf = c.ExtractResult(b);
 			IDataConnection dataConnection = (IDataConnection)b.DD("connection");
 			AzureADOAuth oauth = new AzureADOAuth(this.ResolveClientKey(dataConnection, c), cdf);
-			bool flag = !StringHelper.GD(dataConnection.GetConnectionProperty("OAuthGrantType")) && StringHelper.sN(dataConnection.GetConnectionProperty("OAuthGrantType"), "CLIENT");
+			bool flag = !StringHelper.GD(dataConnection.GetConnectionProperty("OAuthGrantType")) && StringHelper.EqualsIgnoreCase(dataConnection.GetConnectionProperty("OAuthGrantType"), "CLIENT");
 			if (!flag)
 			{
 				oauth.EncryptedClientId = c.GetSecretSalt();

@@ -229,7 +229,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				WriteLog("Failed to close SharePoint connection. " + StringHelper.WL(ex), 1);
+				WriteLog("Failed to close SharePoint connection. " + StringHelper.GetMessage(ex), 1);
 				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
 			}
 
@@ -641,17 +641,17 @@ namespace ODataProvider
 
 		public object GetRawConnectionProperty(string name)
 		{
-			string key = StringHelper.Gs(name);
+			string key = StringHelper.ToLowerCase(name);
 
 			if (connectionProperties.ContainsKey(key))
 			{
 				return connectionProperties.e(key);
 			}
-			else if (StringHelper.sr("_userconnection", name))
+			else if (StringHelper.EqualsIgnoreCase("_userconnection", name))
 			{
 				return instanceId;
 			}
-			else if (StringHelper.sr("_defaultlocation", name))
+			else if (StringHelper.EqualsIgnoreCase("_defaultlocation", name))
 			{
 				string location = GetConnectionProperty("Location");
 				if (location == null || location.Length <= 0)
@@ -679,7 +679,7 @@ namespace ODataProvider
 		{
 			try
 			{
-				return StringHelper.sh(GetConnectionProperty(name), defaultValue);
+				return StringHelper.ToBool(GetConnectionProperty(name), defaultValue);
 			}
 			catch (CompileException)
 			{
@@ -691,7 +691,7 @@ namespace ODataProvider
 		{
 			try
 			{
-				return StringHelper.ss(GetConnectionProperty(name), defaultValue);
+				return StringHelper.ToInt(GetConnectionProperty(name), defaultValue);
 			}
 			catch (CompileException)
 			{
@@ -833,7 +833,7 @@ namespace ODataProvider
 				}
 				catch (Exception ex)
 				{
-					WriteLog(StringHelper.WL(ex), 1);
+					WriteLog(StringHelper.GetMessage(ex), 1);
 				}
 			}
 
@@ -1050,7 +1050,7 @@ namespace ODataProvider
 			}
 
 			string scheme = StringHelper.Wm(location);
-			if (StringHelper.sN("file", scheme))
+			if (StringHelper.EqualsIgnoreCase("file", scheme))
 			{
 				location = StringHelper.W(location);
 			}
@@ -1168,7 +1168,7 @@ namespace ODataProvider
 				// other profile value is used as the schema as is.
 				if (StringHelper.z(profile, ".apip", true))
 				{
-					schema = StringHelper.jk(StringHelper.jk(profile, StringHelper.Y(profile) + "\\", ""), ".apip", "");
+					schema = StringHelper.Replace(StringHelper.Replace(profile, StringHelper.Y(profile) + "\\", ""), ".apip", "");
 				}
 				else
 				{
@@ -1282,11 +1282,11 @@ namespace ODataProvider
 				}
 				if (maskSensitive)
 				{
-					if (StringHelper.sN(name, "cacheconnection"))
+					if (StringHelper.EqualsIgnoreCase(name, "cacheconnection"))
 					{
 						value = StringHelper.Ud(value, false);
 					}
-					else if (StringHelper.sN(name, "other"))
+					else if (StringHelper.EqualsIgnoreCase(name, "other"))
 					{
 						value = StringHelper.jy(value, false, ConnectionProperties.GetPasswordPropertyNames());
 					}
@@ -1484,7 +1484,7 @@ namespace ODataProvider
 		public EvdeFen.Sql.IBatchOperationMgr CreateBatchManager(SqlStatement statement)
 		{
 			// "General" mode always uses the general batch manager, whatever the keywords say.
-			if (StringHelper.sN("General", this.GetDbOptionString(EvdeFen.Sql.DbOptions.BatchOperationMode)))
+			if (StringHelper.EqualsIgnoreCase("General", this.GetDbOptionString(EvdeFen.Sql.DbOptions.BatchOperationMode)))
 			{
 				return new GeneralBatchManager(this);
 			}
@@ -1721,7 +1721,7 @@ namespace ODataProvider
 			string location = this.GetLocation();
 			string scheme = StringHelper.Wm(location);
 			// HTTP locations are not checked on disk.
-			if (StringHelper.sN("http", scheme))
+			if (StringHelper.EqualsIgnoreCase("http", scheme))
 			{
 				return;
 			}
@@ -1813,7 +1813,7 @@ namespace ODataProvider
 
 		public void SetConnectionValue(string name, object value)
 		{
-			string key = StringHelper.Gs(name);
+			string key = StringHelper.ToLowerCase(name);
 			// All whitespace is removed from the key, so "Cache Location" and "CacheLocation"
 			// address the same entry.
 			key = whitespacePattern.Replace(key, string.Empty);
@@ -1829,11 +1829,11 @@ namespace ODataProvider
 				string schemaProperty = this.GetDbOptionString(EvdeFen.Sql.DbOptions.SchemaProperty);
 				// A value stored under the option-defined catalog or schema property name is also
 				// copied to "catalog" or "schema". Later lookups by those fixed names then see it.
-				if (!StringHelper.GD(catalogProperty) && StringHelper.sN(key, catalogProperty))
+				if (!StringHelper.GD(catalogProperty) && StringHelper.EqualsIgnoreCase(key, catalogProperty))
 				{
 					connectionProperties.O("catalog", value);
 				}
-				else if (!StringHelper.GD(schemaProperty) && StringHelper.sN(key, schemaProperty))
+				else if (!StringHelper.GD(schemaProperty) && StringHelper.EqualsIgnoreCase(key, schemaProperty))
 				{
 					connectionProperties.O("schema", value);
 				}
@@ -1907,7 +1907,7 @@ namespace ODataProvider
 					if (logSink != null)
 					{
 						SetConnectionValue("logfile", logFile);
-						int sinkVerbosity = StringHelper.ss(GetConnectionProperty("Verbosity"), 3);
+						int sinkVerbosity = StringHelper.ToInt(GetConnectionProperty("Verbosity"), 3);
 						// With a sink attached, verbosity is raised to at least 3. A configured 1
 						// becomes 3, while 5 stays 5.
 						if (sinkVerbosity < 3)
@@ -2079,7 +2079,7 @@ namespace ODataProvider
 						string type = row.Dk("info:type");
 						// Rows of type SUMMARY describe the provider, not a property, and are left
 						// out.
-						if (!StringHelper.sN("SUMMARY", type))
+						if (!StringHelper.EqualsIgnoreCase("SUMMARY", type))
 						{
 							result.Add(row);
 						}
@@ -2106,7 +2106,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				message.vQ(" Error: " + StringHelper.WL(ex));
+				message.vQ(" Error: " + StringHelper.GetMessage(ex));
 				WriteLog(message.ToString(), 0);
 				WriteException(ex, 0);
 				// CompileExceptions pass through unchanged. Anything else is wrapped with an empty
@@ -2136,7 +2136,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				message.vQ(" Error: " + StringHelper.WL(ex));
+				message.vQ(" Error: " + StringHelper.GetMessage(ex));
 				WriteLog(message.ToString(), 0);
 				WriteException(ex, 0);
 				// A disconnect failure is logged and swallowed, so Close still runs ResetState.
@@ -2162,7 +2162,7 @@ namespace ODataProvider
 				}
 				catch (Exception ex)
 				{
-					WriteLog(StringHelper.WL(ex), 1);
+					WriteLog(StringHelper.GetMessage(ex), 1);
 				}
 			}
 		}
@@ -2183,7 +2183,7 @@ namespace ODataProvider
 				}
 				catch (Exception ex)
 				{
-					WriteLog(StringHelper.WL(ex), 1);
+					WriteLog(StringHelper.GetMessage(ex), 1);
 				}
 			}
 
@@ -2196,7 +2196,7 @@ namespace ODataProvider
 				}
 				else if (configured is string)
 				{
-					if (StringHelper.sN("MySQL", (String)configured))
+					if (StringHelper.EqualsIgnoreCase("MySQL", (String)configured))
 					{
 						dialect = new EvdeFen.Sql.MySQLDialect();
 					}
@@ -2221,7 +2221,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				WriteLog(StringHelper.WL(ex), 1);
+				WriteLog(StringHelper.GetMessage(ex), 1);
 			}
 
 			try
@@ -2239,7 +2239,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				WriteLog(StringHelper.WL(ex), 1);
+				WriteLog(StringHelper.GetMessage(ex), 1);
 			}
 
 			try
@@ -2251,7 +2251,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				WriteLog(StringHelper.WL(ex), 1);
+				WriteLog(StringHelper.GetMessage(ex), 1);
 			}
 
 			try
@@ -2267,7 +2267,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				WriteLog(StringHelper.WL(ex), 1);
+				WriteLog(StringHelper.GetMessage(ex), 1);
 			}
 
 			try
@@ -2283,7 +2283,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				WriteLog(StringHelper.WL(ex), 1);
+				WriteLog(StringHelper.GetMessage(ex), 1);
 			}
 		}
 
@@ -2347,7 +2347,7 @@ namespace ODataProvider
 						// All capabilities start enabled. A listed name without a value, or with
 						// "true", enables it; any other value disables it. "X=false" turns X off
 						// and leaves the rest on.
-						enabled[index] = entry.M == null || StringHelper.sN("true", entry.M);
+						enabled[index] = entry.M == null || StringHelper.EqualsIgnoreCase("true", entry.M);
 						break;
 					}
 				}
@@ -2888,7 +2888,7 @@ namespace ODataProvider
 						EvdeFen.Sql.ColumnInfo extensionColumn = extensionColumns.e(index);
 						// An extension column applies when it names no table, or when its column
 						// name equals the requested table.
-						if (StringHelper.GD(extensionColumn.GetTableName()) || (!StringHelper.GD(table) && StringHelper.sN(table, extensionColumn.GetColumnName())))
+						if (StringHelper.GD(extensionColumn.GetTableName()) || (!StringHelper.GD(table) && StringHelper.EqualsIgnoreCase(table, extensionColumn.GetColumnName())))
 						{
 							columns.Y(ColumnInfo.CreateFrom(extensionColumn, ordinal++, lastColumn.GetCatalogName(), lastColumn.GetSchemaName(), lastColumn.GetTableName(), lastColumn.GetTableAlias(), extensionColumn.GetColumnName(), extensionColumn.GetColumnAlias(), extensionColumn.GetDataType(), extensionColumn.GetBinaryDataType(), extensionColumn.GetColumnSize(), extensionColumn.GetPrecision(), extensionColumn.GetScale(), extensionColumn.GetIsDbGenerated(), extensionColumn.GetIsOwnedByDB(), extensionColumn.GetIsHidden(), extensionColumn.GetIsNullable(), extensionColumn.GetIsReadonly(), extensionColumn.GetIsKey(), extensionColumn.GetIsAutoIncrement(), extensionColumn.GetDescription(), extensionColumn.GetReference()));
 						}
@@ -2937,7 +2937,7 @@ namespace ODataProvider
 				{
 					foreach (EvdeFen.Sql.ForeignKeyInfo candidate in candidates)
 					{
-						if (StringHelper.sN(keyColumn.GetColumnName(), candidate.GetPkColumnName()) && StringHelper.sN(keyColumn.GetTableName(), candidate.GetPkTableName()))
+						if (StringHelper.EqualsIgnoreCase(keyColumn.GetColumnName(), candidate.GetPkColumnName()) && StringHelper.EqualsIgnoreCase(keyColumn.GetTableName(), candidate.GetPkTableName()))
 						{
 							exportedKeys.Y(candidate);
 						}
@@ -3357,14 +3357,14 @@ namespace ODataProvider
 			if (metadataAccess == null)
 			{
 				IDataAccess access = GetDataAccess();
-				if (!StringHelper.sN(ConnectionProperties.GetConnectionProperty("RealDB"), "TRUE") && !StringHelper.GD(settings.UserDefinedViews))
+				if (!StringHelper.EqualsIgnoreCase(ConnectionProperties.GetConnectionProperty("RealDB"), "TRUE") && !StringHelper.GD(settings.UserDefinedViews))
 				{
 					access = new ViewAwareDataAccess(this, access);
 					((ViewAwareDataAccess)access).AddSource(new DefinedView(this, settings.UserDefinedViews));
 				}
 				access = new LoggingDataAccess(access, this);
 
-				if (!StringHelper.sN(ConnectionProperties.GetConnectionProperty("RealDB"), "TRUE"))
+				if (!StringHelper.EqualsIgnoreCase(ConnectionProperties.GetConnectionProperty("RealDB"), "TRUE"))
 				{
 					if (this.GetBoolProperty("cachemetadata", false))
 					{
@@ -3568,7 +3568,7 @@ namespace ODataProvider
 			EnsureCacheKeyPropertyNames();
 			for (int index = 0; index < defaultCacheKeyProperties.Length; index++)
 			{
-				if (StringHelper.sN(defaultCacheKeyProperties[index], name))
+				if (StringHelper.EqualsIgnoreCase(defaultCacheKeyProperties[index], name))
 				{
 					return true;
 				}
@@ -3596,7 +3596,7 @@ namespace ODataProvider
 			{
 				for (int index = 0; index < values.Length; index++)
 				{
-					if (StringHelper.sN(values[index], value))
+					if (StringHelper.EqualsIgnoreCase(values[index], value))
 					{
 						return index;
 					}
@@ -3662,7 +3662,7 @@ namespace ODataProvider
 						" ",
 						LogMessages.O("Error: {0}", new object[1]
 						{
-							StringHelper.WL(ex)
+							StringHelper.GetMessage(ex)
 						})
 					}), 1);
 					throw;
@@ -3746,7 +3746,7 @@ namespace ODataProvider
 						" ",
 						LogMessages.O("Error: {0}", new object[1]
 						{
-							StringHelper.WL(ex)
+							StringHelper.GetMessage(ex)
 						})
 					}), 1);
 					throw;
@@ -3793,7 +3793,7 @@ namespace ODataProvider
 						" ",
 						LogMessages.O("Error: {0}", new object[1]
 						{
-							StringHelper.WL(ex)
+							StringHelper.GetMessage(ex)
 						})
 					}), 1);
 					throw;
@@ -3840,7 +3840,7 @@ namespace ODataProvider
 						" ",
 						LogMessages.O("Error: {0}", new object[1]
 						{
-							StringHelper.WL(ex)
+							StringHelper.GetMessage(ex)
 						})
 					}), 1);
 					throw;
@@ -3892,7 +3892,7 @@ namespace ODataProvider
 						" ",
 						LogMessages.O("Error: {0}", new object[1]
 						{
-							StringHelper.WL(ex)
+							StringHelper.GetMessage(ex)
 						})
 					}), 1);
 					throw;
@@ -3944,10 +3944,10 @@ namespace ODataProvider
 							}
 							if (upperCase)
 							{
-								catalogName = StringHelper.GT(catalogName);
-								schemaName = StringHelper.GT(schemaName);
-								tableName = StringHelper.GT(tableName);
-								columnName = StringHelper.GT(columnName);
+								catalogName = StringHelper.ToUpperCase(catalogName);
+								schemaName = StringHelper.ToUpperCase(schemaName);
+								tableName = StringHelper.ToUpperCase(tableName);
+								columnName = StringHelper.ToUpperCase(columnName);
 								changed = true;
 							}
 							if (fullMetadata)
@@ -3955,7 +3955,7 @@ namespace ODataProvider
 								if (index > 0)
 								{
 									EvdeFen.Sql.ColumnInfo previous = columns[index - 1];
-									if (!(StringHelper.sN(tableName, previous.GetTableName()) && StringHelper.sN(schemaName, previous.GetSchemaName()) && StringHelper.sN(catalogName, previous.GetCatalogName())))
+									if (!(StringHelper.EqualsIgnoreCase(tableName, previous.GetTableName()) && StringHelper.EqualsIgnoreCase(schemaName, previous.GetSchemaName()) && StringHelper.EqualsIgnoreCase(catalogName, previous.GetCatalogName())))
 									{
 										ordinalCounter = 0;
 									}
@@ -4001,7 +4001,7 @@ namespace ODataProvider
 						" ",
 						LogMessages.O("Error: {0}", new object[1]
 						{
-							StringHelper.WL(ex)
+							StringHelper.GetMessage(ex)
 						})
 					}), 1);
 					throw;
@@ -4049,9 +4049,9 @@ namespace ODataProvider
 								}
 								if (upperCase)
 								{
-									catalogName = StringHelper.GT(catalogName);
-									schemaName = StringHelper.GT(schemaName);
-									procedureName = StringHelper.GT(procedureName);
+									catalogName = StringHelper.ToUpperCase(catalogName);
+									schemaName = StringHelper.ToUpperCase(schemaName);
+									procedureName = StringHelper.ToUpperCase(procedureName);
 									changed = true;
 								}
 								if (changed)
@@ -4087,7 +4087,7 @@ namespace ODataProvider
 						" ",
 						LogMessages.O("Error: {0}", new object[1]
 						{
-							StringHelper.WL(ex)
+							StringHelper.GetMessage(ex)
 						})
 					}), 1);
 					throw;
@@ -4136,10 +4136,10 @@ namespace ODataProvider
 								}
 								if (upperCase)
 								{
-									catalogName = StringHelper.GT(catalogName);
-									schemaName = StringHelper.GT(schemaName);
-									procedureName = StringHelper.GT(procedureName);
-									parameterName = StringHelper.GT(parameterName);
+									catalogName = StringHelper.ToUpperCase(catalogName);
+									schemaName = StringHelper.ToUpperCase(schemaName);
+									procedureName = StringHelper.ToUpperCase(procedureName);
+									parameterName = StringHelper.ToUpperCase(parameterName);
 									changed = true;
 								}
 								if (changed)
@@ -4175,7 +4175,7 @@ namespace ODataProvider
 						" ",
 						LogMessages.O("Error: {0}", new object[1]
 						{
-							StringHelper.WL(ex)
+							StringHelper.GetMessage(ex)
 						})
 					}), 1);
 					throw;
@@ -4224,10 +4224,10 @@ namespace ODataProvider
 								}
 								if (upperCase)
 								{
-									catalogName = StringHelper.GT(catalogName);
-									schemaName = StringHelper.GT(schemaName);
-									tableName = StringHelper.GT(tableName);
-									columnName = StringHelper.GT(columnName);
+									catalogName = StringHelper.ToUpperCase(catalogName);
+									schemaName = StringHelper.ToUpperCase(schemaName);
+									tableName = StringHelper.ToUpperCase(tableName);
+									columnName = StringHelper.ToUpperCase(columnName);
 									changed = true;
 								}
 								if (changed)
@@ -4263,7 +4263,7 @@ namespace ODataProvider
 						" ",
 						LogMessages.O("Error: {0}", new object[1]
 						{
-							StringHelper.WL(ex)
+							StringHelper.GetMessage(ex)
 						})
 					}), 1);
 					throw;
@@ -4337,14 +4337,14 @@ namespace ODataProvider
 							// match the requested ones. When the option does not allow multiple
 							// catalogs or schemas, the connection defaults are used for the match
 							// instead.
-							if ((parts[0] == null || StringHelper.sN(parts[0], catalogToMatch)) && (parts[1] == null || StringHelper.sN(parts[1], schemaToMatch)))
+							if ((parts[0] == null || StringHelper.EqualsIgnoreCase(parts[0], catalogToMatch)) && (parts[1] == null || StringHelper.EqualsIgnoreCase(parts[1], schemaToMatch)))
 							{
 								// Missing catalog or schema parts are filled from the connection
 								// defaults, so a bare "Orders" becomes default catalog, default
 								// schema, "Orders".
 								parts[0] = (parts[0] == null) ? defaultCatalog : parts[0];
 								parts[1] = (parts[1] == null) ? defaultSchema : parts[1];
-								parts[2] = currentSettings.UpperCaseIdentifiers ? StringHelper.GT(parts[2]) : parts[2];
+								parts[2] = currentSettings.UpperCaseIdentifiers ? StringHelper.ToUpperCase(parts[2]) : parts[2];
 								configured.Y(new EvdeFen.Sql.TableInfo(parts[0], parts[1], parts[2], isTables ? "TABLE" : "VIEW", (EvdeFen.Sql.SchemaProperty[])null, (string)null, false, (string)null));
 							}
 						}
@@ -4413,12 +4413,12 @@ namespace ODataProvider
 						}
 						if (currentSettings.UpperCaseIdentifiers)
 						{
-							catalogName = StringHelper.GT(catalogName);
-							schemaName = StringHelper.GT(schemaName);
-							tableName = StringHelper.GT(tableName);
+							catalogName = StringHelper.ToUpperCase(catalogName);
+							schemaName = StringHelper.ToUpperCase(schemaName);
+							tableName = StringHelper.ToUpperCase(tableName);
 							changed = true;
 						}
-						if (currentSettings.ReturnViewsAsTables && kind == TableListKind.V && !StringHelper.sN(tableType, "TABLE"))
+						if (currentSettings.ReturnViewsAsTables && kind == TableListKind.V && !StringHelper.EqualsIgnoreCase(tableType, "TABLE"))
 						{
 							tableType = "TABLE";
 							changed = true;
@@ -4547,7 +4547,7 @@ namespace ODataProvider
 					{
 						// A value that cannot be parsed yields null rather than an exception, so
 						// callers fall back to their own defaults.
-						return new int?(StringHelper.ss(value, 0));
+						return new int?(StringHelper.ToInt(value, 0));
 					}
 					catch (Exception)
 					{
@@ -4563,7 +4563,7 @@ namespace ODataProvider
 				{
 					try
 					{
-						return new bool?(StringHelper.sh(value, false));
+						return new bool?(StringHelper.ToBool(value, false));
 					}
 					catch (Exception)
 					{
@@ -4579,7 +4579,7 @@ namespace ODataProvider
 				{
 					try
 					{
-						return new bool?(StringHelper.sh(value, false));
+						return new bool?(StringHelper.ToBool(value, false));
 					}
 					catch (Exception)
 					{

@@ -25,7 +25,7 @@ namespace ODataProvider
       {
         client.JP("SSODomain=" + ssoDomain);
       }
-      verbosity = ODataProvider.StringHelper.ss(args.DL("verbosity"), 0);
+      verbosity = ODataProvider.StringHelper.ToInt(args.DL("verbosity"), 0);
       try
       {
         client.JP("LogLevel=" + ODataProvider.SharePointConnectionBuilder.MapLogLevel(verbosity));
@@ -118,7 +118,7 @@ namespace ODataProvider
       skip = ODataProvider.StringHelper.GD(edition) || (!edition.Equals("sharepointonline") && !edition.Equals("online"));
       if (!skip)
       {
-        useSso = ODataProvider.StringHelper.sh(args.DL("usesso"), false);
+        useSso = ODataProvider.StringHelper.ToBool(args.DL("usesso"), false);
         skip = !useSso;
         if (!skip)
         {
@@ -242,7 +242,7 @@ namespace ODataProvider
         skip = ODataProvider.StringHelper.GD(args.DL("proxy_auto"));
         if (!skip)
         {
-          proxyAuto = ODataProvider.StringHelper.sh(args.DL("proxy_auto"), false);
+          proxyAuto = ODataProvider.StringHelper.ToBool(args.DL("proxy_auto"), false);
           client.m(proxyAuto);
         }
       }
@@ -290,7 +290,7 @@ namespace ODataProvider
       {
         client.pv("SSODomain=" + ssoDomain);
       }
-      verbosity = ODataProvider.StringHelper.ss(args.DL("verbosity"), 0);
+      verbosity = ODataProvider.StringHelper.ToInt(args.DL("verbosity"), 0);
       try
       {
         client.pv("LogLevel=" + ODataProvider.SharePointConnectionBuilder.MapLogLevel(verbosity));
@@ -383,7 +383,7 @@ namespace ODataProvider
       skip = ODataProvider.StringHelper.GD(edition) || (!edition.Equals("sharepointonline") && !edition.Equals("online"));
       if (!skip)
       {
-        useSso = ODataProvider.StringHelper.sh(args.DL("usesso"), false);
+        useSso = ODataProvider.StringHelper.ToBool(args.DL("usesso"), false);
         skip = !useSso;
         if (!skip)
         {
@@ -507,7 +507,7 @@ namespace ODataProvider
         skip = ODataProvider.StringHelper.GD(args.DL("proxy_auto"));
         if (!skip)
         {
-          proxyAuto = ODataProvider.StringHelper.sh(args.DL("proxy_auto"), false);
+          proxyAuto = ODataProvider.StringHelper.ToBool(args.DL("proxy_auto"), false);
           client.pp(proxyAuto);
         }
       }
@@ -555,7 +555,7 @@ namespace ODataProvider
       {
         client.Pe("SSODomain=" + ssoDomain);
       }
-      verbosity = ODataProvider.StringHelper.ss(args.DL("verbosity"), 0);
+      verbosity = ODataProvider.StringHelper.ToInt(args.DL("verbosity"), 0);
       try
       {
         client.Pe("LogLevel=" + ODataProvider.SharePointConnectionBuilder.MapLogLevel(verbosity));
@@ -648,7 +648,7 @@ namespace ODataProvider
       skip = ODataProvider.StringHelper.GD(edition) || (!edition.Equals("sharepointonline") && !edition.Equals("online"));
       if (!skip)
       {
-        useSso = ODataProvider.StringHelper.sh(args.DL("usesso"), false);
+        useSso = ODataProvider.StringHelper.ToBool(args.DL("usesso"), false);
         skip = !useSso;
         if (!skip)
         {
@@ -772,7 +772,7 @@ namespace ODataProvider
         skip = ODataProvider.StringHelper.GD(args.DL("proxy_auto"));
         if (!skip)
         {
-          proxyAuto = ODataProvider.StringHelper.sh(args.DL("proxy_auto"), false);
+          proxyAuto = ODataProvider.StringHelper.ToBool(args.DL("proxy_auto"), false);
           client.Pm(proxyAuto);
         }
       }
@@ -821,7 +821,7 @@ namespace ODataProvider
       {
         client.Gc("SSODomain=" + ssoDomain);
       }
-      verbosity = ODataProvider.StringHelper.ss(args.DL("verbosity"), 0);
+      verbosity = ODataProvider.StringHelper.ToInt(args.DL("verbosity"), 0);
       try
       {
         client.Gc("LogLevel=" + ODataProvider.SharePointConnectionBuilder.MapLogLevel(verbosity));
@@ -913,7 +913,7 @@ namespace ODataProvider
       skip = ODataProvider.StringHelper.GD(edition) || (!edition.Equals("sharepointonline") && !edition.Equals("online"));
       if (!skip)
       {
-        useSso = ODataProvider.StringHelper.sh(args.DL("usesso"), false);
+        useSso = ODataProvider.StringHelper.ToBool(args.DL("usesso"), false);
         skip = !useSso;
         if (!skip)
         {
@@ -1037,7 +1037,7 @@ namespace ODataProvider
         skip = ODataProvider.StringHelper.GD(args.DL("proxy_auto"));
         if (!skip)
         {
-          proxyAuto = ODataProvider.StringHelper.sh(args.DL("proxy_auto"), false);
+          proxyAuto = ODataProvider.StringHelper.ToBool(args.DL("proxy_auto"), false);
           client.Ga(proxyAuto);
         }
       }
@@ -1061,7 +1061,7 @@ namespace ODataProvider
       skip = ODataProvider.StringHelper.GD(useManagedApi);
       if (!skip)
       {
-        client.Gc("UseManagedSecurityAPI=" + ODataProvider.StringHelper.sh(useManagedApi, false));
+        client.Gc("UseManagedSecurityAPI=" + ODataProvider.StringHelper.ToBool(useManagedApi, false));
       }
       skip = args.DE("internalconfig") <= 0;
       if (!skip)
@@ -1092,7 +1092,7 @@ namespace ODataProvider
       {
         client.By("SSODomain=" + ssoDomain);
       }
-      verbosity = ODataProvider.StringHelper.ss(args.DL("verbosity"), 0);
+      verbosity = ODataProvider.StringHelper.ToInt(args.DL("verbosity"), 0);
       try
       {
         client.By("LogLevel=" + ODataProvider.SharePointConnectionBuilder.MapLogLevel(verbosity));
@@ -1185,7 +1185,7 @@ namespace ODataProvider
       skip = ODataProvider.StringHelper.GD(edition) || (!edition.Equals("sharepointonline") && !edition.Equals("online"));
       if (!skip)
       {
-        useSso = ODataProvider.StringHelper.sh(args.DL("usesso"), false);
+        useSso = ODataProvider.StringHelper.ToBool(args.DL("usesso"), false);
         skip = !useSso;
         if (!skip)
         {
@@ -1309,7 +1309,7 @@ namespace ODataProvider
         skip = ODataProvider.StringHelper.GD(args.DL("proxy_auto"));
         if (!skip)
         {
-          proxyAuto = ODataProvider.StringHelper.sh(args.DL("proxy_auto"), false);
+          proxyAuto = ODataProvider.StringHelper.ToBool(args.DL("proxy_auto"), false);
           client.BA(proxyAuto);
         }
       }
@@ -1347,7 +1347,7 @@ namespace ODataProvider
       {
         client.Js("SSODomain=" + ssoDomain);
       }
-      verbosity = ODataProvider.StringHelper.ss(args.DL("verbosity"), 0);
+      verbosity = ODataProvider.StringHelper.ToInt(args.DL("verbosity"), 0);
       try
       {
         client.Js("LogLevel=" + ODataProvider.SharePointConnectionBuilder.MapLogLevel(verbosity));
@@ -1440,7 +1440,7 @@ namespace ODataProvider
       skip = ODataProvider.StringHelper.GD(edition) || (!edition.Equals("sharepointonline") && !edition.Equals("online"));
       if (!skip)
       {
-        useSso = ODataProvider.StringHelper.sh(args.DL("usesso"), false);
+        useSso = ODataProvider.StringHelper.ToBool(args.DL("usesso"), false);
         skip = !useSso;
         if (!skip)
         {
@@ -1564,7 +1564,7 @@ namespace ODataProvider
         skip = ODataProvider.StringHelper.GD(args.DL("proxy_auto"));
         if (!skip)
         {
-          proxyAuto = ODataProvider.StringHelper.sh(args.DL("proxy_auto"), false);
+          proxyAuto = ODataProvider.StringHelper.ToBool(args.DL("proxy_auto"), false);
           client.W(proxyAuto);
         }
       }
@@ -2171,8 +2171,8 @@ namespace ODataProvider
     public static string FormatValue(string value, string dataType)
     {
       string text = value;
-      text = !ODataProvider.StringHelper.GD(text) ? ODataProvider.StringHelper.bW(text) : "";
-      int typeCode = ODataProvider.StringHelper.ss(dataType, 16);
+      text = !ODataProvider.StringHelper.GD(text) ? ODataProvider.StringHelper.EscapeXml(text) : "";
+      int typeCode = ODataProvider.StringHelper.ToInt(dataType, 16);
       string result;
       bool check = typeCode != 6 || ODataProvider.StringHelper.GD(text);
       if (!check)
@@ -2184,7 +2184,7 @@ namespace ODataProvider
         check = !(typeCode == 3);
         if (!check)
         {
-          text = ODataProvider.StringHelper.sh(text, false) ? "1" : "0";
+          text = ODataProvider.StringHelper.ToBool(text, false) ? "1" : "0";
         }
       }
       result = text;
@@ -2192,7 +2192,7 @@ namespace ODataProvider
     }
     public static void ThrowUnlessIgnorable(Exception error)
     {
-      string message = ODataProvider.StringHelper.WL(error);
+      string message = ODataProvider.StringHelper.GetMessage(error);
       bool ignorable = ODataProvider.StringHelper.GD(message) || message.Contains("0x82000006") || message.Contains("0x80070002") || message.Contains("0x80131600");
       if (!ignorable)
       {
@@ -2228,28 +2228,28 @@ namespace ODataProvider
     {
       string sslType = args.LQ("proxy_ssltype", 0);
       int result;
-      bool check = !ODataProvider.StringHelper.sN(sslType, "auto");
+      bool check = !ODataProvider.StringHelper.EqualsIgnoreCase(sslType, "auto");
       if (!check)
       {
         result = 0;
       }
       else
       {
-        check = !ODataProvider.StringHelper.sN(sslType, "always");
+        check = !ODataProvider.StringHelper.EqualsIgnoreCase(sslType, "always");
         if (!check)
         {
           result = 1;
         }
         else
         {
-          check = !ODataProvider.StringHelper.sN(sslType, "never");
+          check = !ODataProvider.StringHelper.EqualsIgnoreCase(sslType, "never");
           if (!check)
           {
             result = 2;
           }
           else
           {
-            check = !ODataProvider.StringHelper.sN(sslType, "tunnel");
+            check = !ODataProvider.StringHelper.EqualsIgnoreCase(sslType, "tunnel");
             if (!check)
             {
               result = 3;
@@ -2266,28 +2266,28 @@ namespace ODataProvider
     public static string MapColumnType(string dataType)
     {
       string result;
-      bool check = !ODataProvider.StringHelper.sN("string", dataType) && !ODataProvider.StringHelper.sN("varchar", dataType);
+      bool check = !ODataProvider.StringHelper.EqualsIgnoreCase("string", dataType) && !ODataProvider.StringHelper.EqualsIgnoreCase("varchar", dataType);
       if (!check)
       {
         result = "Text";
       }
       else
       {
-        check = !ODataProvider.StringHelper.sN("decimal", dataType) && !ODataProvider.StringHelper.sN("double", dataType) && !ODataProvider.StringHelper.sN("float", dataType);
+        check = !ODataProvider.StringHelper.EqualsIgnoreCase("decimal", dataType) && !ODataProvider.StringHelper.EqualsIgnoreCase("double", dataType) && !ODataProvider.StringHelper.EqualsIgnoreCase("float", dataType);
         if (!check)
         {
           result = "Number";
         }
         else
         {
-          check = !ODataProvider.StringHelper.sN("datetime", dataType);
+          check = !ODataProvider.StringHelper.EqualsIgnoreCase("datetime", dataType);
           if (!check)
           {
             result = "DateTime";
           }
           else
           {
-            check = !ODataProvider.StringHelper.sN("url", dataType);
+            check = !ODataProvider.StringHelper.EqualsIgnoreCase("url", dataType);
             if (!check)
             {
               result = "URL";
@@ -2311,12 +2311,12 @@ namespace ODataProvider
       }
       else
       {
-        first = ODataProvider.StringHelper.GT(ODataProvider.TextHelper.Substring(value, 0, 1));
+        first = ODataProvider.StringHelper.ToUpperCase(ODataProvider.TextHelper.Substring(value, 0, 1));
         rest = "";
         check = value.Length <= 1;
         if (!check)
         {
-          rest = ODataProvider.StringHelper.GO(ODataProvider.TextHelper.Substring(value, 1));
+          rest = ODataProvider.StringHelper.ToLowerCase(ODataProvider.TextHelper.Substring(value, 1));
         }
         result = first + rest;
       }

@@ -45,7 +45,7 @@ namespace ODataProvider{
 			}
 			string edition = this.Config.DL("edition");
 			this.SetOnline(!StringHelper.GD(edition) && (edition.Equals("sharepointonline") || edition.Equals("online")));
-			bool sso = StringHelper.sh(this.Config.DL("UseSSO"), false);
+			bool sso = StringHelper.ToBool(this.Config.DL("UseSSO"), false);
 			this.SetUseSso(sso);
 		}
 		public void SetSiteUrl(string location){
@@ -87,11 +87,11 @@ namespace ODataProvider{
 			handler.SetListener(this);
 			bool flag;
 			try{
-				flag = StringHelper.sN("GET", method);
+				flag = StringHelper.EqualsIgnoreCase("GET", method);
 				if (flag){
 					handler.ExecuteMethod(method);
 				}else{
-					flag = StringHelper.sN("POST", method);
+					flag = StringHelper.EqualsIgnoreCase("POST", method);
 					if (flag){
 						handler.SetRequestBody(data);
 						handler.ExecuteMethod("POST");
@@ -121,7 +121,7 @@ namespace ODataProvider{
 			string[] result;
 			if (flag){
 				for (int i = 0; i < paths.Length; i++){
-					paths[i] = StringHelper.jk(StringHelper.GI(paths[i]), "+", "%20");
+					paths[i] = StringHelper.Replace(StringHelper.UrlEncode(paths[i]), "+", "%20");
 				}
 				result = paths;
 			}else{
@@ -160,7 +160,7 @@ namespace ODataProvider{
 			string edition = args.DL("edition");
 			flag = !StringHelper.GD(edition) && (edition.Equals("sharepointonline") || edition.Equals("online"));
 			if (flag){
-				bool sso = StringHelper.sh(args.DL("usesso"), false);
+				bool sso = StringHelper.ToBool(args.DL("usesso"), false);
 				flag = sso;
 				if (flag){
 					result.lQ("FollowRedirects=1");

@@ -26,7 +26,7 @@ namespace ODataProvider {
           // Removes the "SP.Data." prefix from the item entity type name, so
           // "SP.Data.TasksListItem" becomes "TasksListItem".
           if (StringHelper.u(entity, "SP.Data.", true)) {
-            entity = StringHelper.jk(entity, "SP.Data.", "");
+            entity = StringHelper.Replace(entity, "SP.Data.", "");
           }
           string href = ServiceUrl + "_api/" + list.Dk("link@href") + "/Items";
           AddListTable(args, title, href, "EntitySet", entity, list.Dk("content_properties_EntityTypeName"), list.Dk("content_properties_ItemCount"));

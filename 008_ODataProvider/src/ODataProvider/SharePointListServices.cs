@@ -30,7 +30,7 @@ namespace ODataProvider
 			  base.Initialize(context);
 			EvdeFen.Sql.SqlTable table = Query.GetStatement().GetTable();
 			///Check edition.
-			string edition = StringHelper.sB(RequestData.Dk("edition"), ""); 
+			string edition = StringHelper.IfEmpty(RequestData.Dk("edition"), ""); 
 			///Get existing state object.
 			int rowsPushed = 0;
 			BatchManager stateStore = (BatchManager)context.GetContextProperty("statestore");
@@ -75,7 +75,7 @@ namespace ODataProvider
 					///
 					///Online lists with many items are flagged for the query builder.
 					///
-					if (((edition.Equals("sharepointonline")) || (edition.Equals("online"))) && (StringHelper.ss(tables.GetExtraInfo6(context.GetVariable("table"), "itemcount"), 0) >= 4950))
+					if (((edition.Equals("sharepointonline")) || (edition.Equals("online"))) && (StringHelper.ToInt(tables.GetExtraInfo6(context.GetVariable("table"), "itemcount"), 0) >= 4950))
 					{
 						this.IsSmallList = true;
 					}
@@ -123,7 +123,7 @@ namespace ODataProvider
 					EvdeFen.Sql.ColumnInfo[] columns = ColumnInfoProvider.n(Connection, table.GetCatalog(), table.GetSchema(), table.GetName());
 					foreach (EvdeFen.Sql.ColumnInfo column in columns)
 					{
-						string internalName = StringHelper.sB(column.GetExtraInfo("internalcolumnname"), column.GetColumnName());
+						string internalName = StringHelper.IfEmpty(column.GetExtraInfo("internalcolumnname"), column.GetColumnName());
 						if ((columnNamesByKey.ContainsKey(((string)internalName.ToLower()))))
 						{
 							names = ((ObjectList2)(columnNamesByKey.r(((string)internalName.ToLower()))));
@@ -151,7 +151,7 @@ namespace ODataProvider
 				try
 				{
 					ColumnCollection resolvedColumns = new ColumnCollection(ColumnInfoProvider.n(Connection, table.GetCatalog(), table.GetSchema(), Query.GetStatement().GetResolvedTableName(table.GetName())));
-					bool ignoreViewFilter = StringHelper.sh(Connection.GetConnectionProperty("IgnoreViewFilter"), true);
+					bool ignoreViewFilter = StringHelper.ToBool(Connection.GetConnectionProperty("IgnoreViewFilter"), true);
 					String viewId = RequestData.Dk("viewid");
 					if ((!StringHelper.GD(viewId)))
 					{
@@ -186,7 +186,7 @@ namespace ODataProvider
 				/// set pagesize for the query.
 				if ((!StringHelper.GD(Connection.GetConnectionProperty("pagesize"))))
 				{
-					int pageSize = StringHelper.ss(Connection.GetConnectionProperty("pagesize"), -1);
+					int pageSize = StringHelper.ToInt(Connection.GetConnectionProperty("pagesize"), -1);
 					/// Do not return more than maxrows if specified.
 					if (((this.maxRows > -1) && (rowsPushed + pageSize) > this.maxRows)) 
 					{
@@ -207,8 +207,8 @@ namespace ODataProvider
 		{
 			int pageSize = 1000;
 			bool done = false;
-			bool createMultiLookupIdColumns = StringHelper.sh(Connection.GetConnectionProperty("createmultilookupidcolumns"), true);
-			bool createIdColumns = StringHelper.sh(Connection.GetConnectionProperty("createidcolumns"), true);
+			bool createMultiLookupIdColumns = StringHelper.ToBool(Connection.GetConnectionProperty("createmultilookupidcolumns"), true);
+			bool createIdColumns = StringHelper.ToBool(Connection.GetConnectionProperty("createidcolumns"), true);
 			if (!StringHelper.GD(Connection.GetConnectionProperty("pagesize")))
 			{
 				pageSize = StringHelper.GR(Connection.GetConnectionProperty("pagesize"));
@@ -221,7 +221,7 @@ namespace ODataProvider
 				ObjectList2 names = (ObjectList2)(columnNamesByKey.r(keys.DS()));
 				for (int n = 0; n < names.F(); n++)
 				{
-					index.s(StringHelper.GO((string)names.vS(n)), ordinal);
+					index.s(StringHelper.ToLowerCase((string)names.vS(n)), ordinal);
 					ordinal=ordinal+1;
 				}
 			}
@@ -314,7 +314,7 @@ namespace ODataProvider
 									value = null;
 								}
 							} 
-							else if (StringHelper.sN("file", dataType))
+							else if (StringHelper.EqualsIgnoreCase("file", dataType))
                             {
 								///
 								/// For MS Online and others in EncodedAbsUrl
@@ -330,7 +330,7 @@ namespace ODataProvider
 							///(Put in the index whose ordinal is looked up
 							///by the column name)
 							///
-							row.a((int)index.r(StringHelper.GO(columnName)), value);
+							row.a((int)index.r(StringHelper.ToLowerCase(columnName)), value);
 							///Key Value
 							row = AddExtraColumnValues(index, row, columnName, value); 
 						}
@@ -1015,7 +1015,7 @@ namespace ODataProvider
                 /// Role List
                 ///
                 context.SetProperty("Mask", reader.GetPermissionMask());
-                bool isUser = StringHelper.sN(reader.Member.m("type"), "sp.user");
+                bool isUser = StringHelper.EqualsIgnoreCase(reader.Member.m("type"), "sp.user");
                 context.SetProperty("MemberIsUser", isUser + "");
                 context.SetProperty("MemberGlobal", !isUser + "");
                 ///

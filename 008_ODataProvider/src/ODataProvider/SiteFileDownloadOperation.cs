@@ -72,7 +72,7 @@ namespace ODataProvider{
 					flag = StringHelper.jW(a, b, true);
 					if (flag)
 					{
-						text = StringHelper.jk(a.ToLower(), b.ToLower(), "");
+						text = StringHelper.Replace(a.ToLower(), b.ToLower(), "");
 					}
 					else
 					{
@@ -85,7 +85,7 @@ namespace ODataProvider{
 			}
 			else
 			{
-				text = StringHelper.jk(text, "\\", "/");
+				text = StringHelper.Replace(text, "\\", "/");
 				flag = StringHelper.u(text, "/", false);
 				if (!flag)
 				{

@@ -346,14 +346,14 @@ internal class ObjectPermissionsActivity : ConnectionCommandBase, IPermissionCal
 			this.context = args;
 			string objectName = args.DL("objectName");
 			string objectType = args.DL("objectType");
-			// objectType must match "web" or "list" according to sN. Any other value, including an
+			// objectType must match "web" or "list" according to EqualsIgnoreCase. Any other value, including an
 			// empty one, fails before a writer is created.
-			bool ok = StringHelper.sN("web", objectType) || StringHelper.sN("list", objectType);
+			bool ok = StringHelper.EqualsIgnoreCase("web", objectType) || StringHelper.EqualsIgnoreCase("list", objectType);
 			if (!ok) {
 				throw ErrorMessages.CreateError("SharePointException", "An ObjectType value must be one of web/list.", new object[0]);
 			}
 			// An object name is required only for lists. A web request may leave it empty.
-			ok = !StringHelper.GD(objectName) || !StringHelper.sN("list", objectType);
+			ok = !StringHelper.GD(objectName) || !StringHelper.EqualsIgnoreCase("list", objectType);
 			if (!ok) {
 				throw ErrorMessages.CreateError("SharePointException", "An ObjectName must be specified when the ObjectType is list.", new object[0]);
 			}

@@ -45,7 +45,7 @@ namespace ODataProvider {
         throw ErrorMessages.CreateError("500", "The URL is required", new object[0]);
       }
 
-      if (StringHelper.sh(connection.GetConnectionProperty("UseSSO"), false)) {
+      if (StringHelper.ToBool(connection.GetConnectionProperty("UseSSO"), false)) {
         requestData.AI("UseSSO", "true");
         // When no cookie is cached, a new session is created and its cookie is saved on the
         // connection so later requests reuse it.
@@ -63,7 +63,7 @@ namespace ODataProvider {
             // A failure to store the cookie surfaces as a 500 error.
             connection.SetConnectionProperty("_ssoCookie", cookieSetter.CookieValue);
           } catch (Exception ex) {
-            throw new CompileException("500", StringHelper.WL(ex));
+            throw new CompileException("500", StringHelper.GetMessage(ex));
           }
         } else {
           requestData.AI("header:name", "Cookie");

@@ -78,7 +78,7 @@ namespace ODataProvider
 
         /// <summary>
         /// Resolved once; -1 means not yet decided. A name matching an internal procedure, compared
-        /// with sN, selects mode 0.
+        /// with EqualsIgnoreCase, selects mode 0.
         /// </summary>
         private int GetExecutionMode()
         {
@@ -90,7 +90,7 @@ namespace ODataProvider
                 {
                     foreach (string str in InternalProcedures)
                     {
-                        if (StringHelper.sN(str, table.GetName()))
+                        if (StringHelper.EqualsIgnoreCase(str, table.GetName()))
                         {
                             this.executionMode = 0;
                             break;

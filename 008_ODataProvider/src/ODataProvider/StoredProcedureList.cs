@@ -91,19 +91,19 @@ namespace ODataProvider
         /// </summary>
         protected internal override string GetPropertyValue(SpInfo a, string b)
         {
-            if (StringHelper.sN("CatalogName", b))
+            if (StringHelper.EqualsIgnoreCase("CatalogName", b))
             {
                 return a.GetCatalogName();
             }
-            if (StringHelper.sN("SchemaName", b))
+            if (StringHelper.EqualsIgnoreCase("SchemaName", b))
             {
                 return a.GetSchemaName();
             }
-            if (StringHelper.sN("ProcedureName", b))
+            if (StringHelper.EqualsIgnoreCase("ProcedureName", b))
             {
                 return a.GetProcedureName();
             }
-            if (StringHelper.sN("ProcedureType", b))
+            if (StringHelper.EqualsIgnoreCase("ProcedureType", b))
             {
                 return a.GetProcedureType();
             }

@@ -47,7 +47,7 @@ internal class StoredProcedureOperation : ODataRequestBuilder, ConnectionCommand
           bool isCollection = false;
           if (paramInfo != null && StringHelper.GD(collectionTable)) {
               isCollection = paramInfo.GetExtraInfo("other:odataparamtype").StartsWith("Collection(");
-              isFirstBound = StringHelper.sh(paramInfo.GetExtraInfo("other:isfirstbound"), false);
+              isFirstBound = StringHelper.ToBool(paramInfo.GetExtraInfo("other:isfirstbound"), false);
               tableName = paramInfo.GetExtraInfo("other:associatedtable");
               if (isFirstBound && tableName == null && paramInfo.GetParamType() == 1 && paramInfo.GetParameterName().EndsWith("_table") && column.GetValueExpr() != null) {
                 tableName = column.GetValueExpr().Evaluate().GetValueAsString(null);
@@ -58,7 +58,7 @@ internal class StoredProcedureOperation : ODataRequestBuilder, ConnectionCommand
             bool found = false;
             CamlStringBuilder available = new CamlStringBuilder();
             foreach (string option in tableOptions) {
-              if (StringHelper.sN(option, tableName)) {
+              if (StringHelper.EqualsIgnoreCase(option, tableName)) {
                   found = true;
                   break;
               }
@@ -135,7 +135,7 @@ internal class StoredProcedureOperation : ODataRequestBuilder, ConnectionCommand
                 string hierarchy = candidateInfo.GetExtraInfo("other:heirarchy");
                 if (!StringHelper.GD(hierarchy)) {
                     string hierarchyColumn = hierarchy.Substring(hierarchy.IndexOf('.') + 1);
-                    if (StringHelper.sN(keyColumn.GetColumnName(), hierarchyColumn)) {
+                    if (StringHelper.EqualsIgnoreCase(keyColumn.GetColumnName(), hierarchyColumn)) {
                       keyInput = candidate;
                       keyName = keyColumn.GetColumnName();
                       break;
@@ -170,7 +170,7 @@ internal class StoredProcedureOperation : ODataRequestBuilder, ConnectionCommand
                     url.vQ(",");
                 }
                 if (keyInputs.q() > 1) {
-                  url.vQ(StringHelper.GI(keyName) + "=" + literal);
+                  url.vQ(StringHelper.UrlEncode(keyName) + "=" + literal);
                 } else {
                   url.vQ(literal);
                 }
@@ -210,7 +210,7 @@ internal class StoredProcedureOperation : ODataRequestBuilder, ConnectionCommand
                 memberType = TextHelper.Substring(memberType, 11, memberType.Length - 1);
               }
               string enumType = "";
-              bool isEnumeration = StringHelper.sh(memberInfo.GetExtraInfo("other:isenumeration"), false);
+              bool isEnumeration = StringHelper.ToBool(memberInfo.GetExtraInfo("other:isenumeration"), false);
               if (isEnumeration) {
                 enumType = memberType;
               }
@@ -225,7 +225,7 @@ internal class StoredProcedureOperation : ODataRequestBuilder, ConnectionCommand
           try {
             tables = Connection.GetTables(null, null, null);
           } catch (System.Exception tablesError) {
-            throw new CompileException("500", StringHelper.WL(tablesError), tablesError);
+            throw new CompileException("500", StringHelper.GetMessage(tablesError), tablesError);
           }
           string contentType = GetContentType(tables[0]);
           StringDictionary<string, ColumnMetadata> values = new StringDictionary<string, ColumnMetadata>();
@@ -304,14 +304,14 @@ internal class StoredProcedureOperation : ODataRequestBuilder, ConnectionCommand
         int outputCount = 0;
         bool hasPrimitiveCollection = false;
         string resultPath = "";
-        bool returnsComplexType = StringHelper.sh(procedure.GetExtraInfo("other:returnscomplextype"), false);
+        bool returnsComplexType = StringHelper.ToBool(procedure.GetExtraInfo("other:returnscomplextype"), false);
         if (!returnsComplexType || StringHelper.GD(procedure.GetExtraInfo("other:returnsname"))) {
           for (int i = 0; i < parameters.e(); i++) {
             if (parameters.GetParamType2(i) == 6 || parameters.GetParamType2(i) == 2) {
               outputCount++;
               EvdeFen.Sql.SpParameterInfo output = parameters.GetParameter(i);
               string outputType = output.GetExtraInfo("other:odataparamtype");
-              bool isCollectionResult = StringHelper.sh(output.GetExtraInfo("other:iscollection"), false);
+              bool isCollectionResult = StringHelper.ToBool(output.GetExtraInfo("other:iscollection"), false);
               if (isCollectionResult || (outputType.StartsWith("Collection(") && !outputType.StartsWith("Collection(Edm."))) {
                 RequestData.AI("parenttype", "EntitySet");
               } else {
@@ -352,11 +352,11 @@ internal class StoredProcedureOperation : ODataRequestBuilder, ConnectionCommand
     
     parameter.SchemaNamespace = column.GetExtraInfo("other:schemanamespace");
     if(!StringHelper.GD(column.GetExtraInfo("other:iscollection"))) {
-      parameter.IsCollection = StringHelper.sh(column.GetExtraInfo("other:iscollection"), false);
+      parameter.IsCollection = StringHelper.ToBool(column.GetExtraInfo("other:iscollection"), false);
     }
     
     parameter.IsKey = column.GetIsKey();
-    parameter.IsNavigation = StringHelper.sh(column.GetExtraInfo("other:isnavigation"), false);
+    parameter.IsNavigation = StringHelper.ToBool(column.GetExtraInfo("other:isnavigation"), false);
     if(parameter.IsNavigation || (!StringHelper.GD(column.GetExtraInfo("other:navproperty")) && BindOnNavigations)) {
       parameter.NavigationEntitySet = column.GetExtraInfo("other:navigationentityset");
       parameter.NavigationIsCollection = column.GetExtraInfo("other:naviscollection");

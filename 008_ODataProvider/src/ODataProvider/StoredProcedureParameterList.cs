@@ -148,23 +148,23 @@ namespace ODataProvider
         /// </summary>
         protected internal override string GetPropertyValue(SpParameterInfo a, string b)
         {
-            if (StringHelper.sN("CatalogName", b))
+            if (StringHelper.EqualsIgnoreCase("CatalogName", b))
             {
                 return a.GetCatalogName();
             }
-            if (StringHelper.sN("SchemaName", b))
+            if (StringHelper.EqualsIgnoreCase("SchemaName", b))
             {
                 return a.GetSchemaName();
             }
-            if (StringHelper.sN("ProcedureName", b))
+            if (StringHelper.EqualsIgnoreCase("ProcedureName", b))
             {
                 return a.GetProcedureName();
             }
-            if (StringHelper.sN("ColumnName", b))
+            if (StringHelper.EqualsIgnoreCase("ColumnName", b))
             {
                 return a.GetParameterName();
             }
-            if (StringHelper.sN("Direction", b))
+            if (StringHelper.EqualsIgnoreCase("Direction", b))
             {
                 return $"{a.GetParamType()}";
             }

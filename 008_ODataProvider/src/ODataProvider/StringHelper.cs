@@ -45,19 +45,19 @@ namespace ODataProvider
 		public static bool isEmpty(string text) { return string.IsNullOrEmpty(text); }
 
 		/// <summary>Whether two texts are equal, case ignored.</summary>
-		public static bool sN(string first, string second) { return string.Equals(first, second, StringComparison.OrdinalIgnoreCase); }
+		public static bool EqualsIgnoreCase(string first, string second) { return string.Equals(first, second, StringComparison.OrdinalIgnoreCase); }
 
 		/// <summary>Whether two texts are equal, case ignored.</summary>
-		public static bool EqualsIgnoreCase(string first, string second) { return sN(first, second); }
+		public static bool equalsIgnoreCase(string first, string second) { return EqualsIgnoreCase(first, second); }
 
-		/// <summary>Whether two texts are equal, case ignored.</summary>
-		public static bool equalsIgnoreCase(string first, string second) { return sN(first, second); }
+		/// <summary>Whether two texts are equal, case ignored (the name the OEM key check of SharePointConnection calls).</summary>
+		public static bool sN(string first, string second) { return EqualsIgnoreCase(first, second); }
 
 		/// <summary>The name in the form names are kept in: lower case ("" for null).</summary>
-		public static string GO(string name) { return name == null ? "" : name.ToLowerInvariant(); }
+		public static string ToLowerCase(string name) { return name == null ? "" : name.ToLowerInvariant(); }
 
 		/// <summary>The text as a boolean ("true", "1", "yes", "on"; case ignored), or the default when it is empty.</summary>
-		public static bool sh(string text, bool defaultValue)
+		public static bool ToBool(string text, bool defaultValue)
 		{
 			if (string.IsNullOrEmpty(text)) return defaultValue;
 			string value = text.Trim().ToLowerInvariant();
@@ -67,7 +67,7 @@ namespace ODataProvider
 		}
 
 		/// <summary>The text as an integer, or the default when it is none.</summary>
-		public static int ss(string text, int defaultValue)
+		public static int ToInt(string text, int defaultValue)
 		{
 			int value;
 			return int.TryParse((text ?? "").Trim(), out value) ? value : defaultValue;
@@ -77,22 +77,19 @@ namespace ODataProvider
 		public static string Uo(string format, string[] values) { return string.Format(format, (object[])values); }
 
 		/// <summary>The text with the XML special characters escaped.</summary>
-		public static string bW(string text) { return SecurityElement.Escape(text ?? ""); }
+		public static string EscapeXml(string text) { return SecurityElement.Escape(text ?? ""); }
 
 		/// <summary>The text with the XML special characters escaped.</summary>
-		public static string escapeXml(string text) { return bW(text); }
+		public static string escapeXml(string text) { return EscapeXml(text); }
 
 		/// <summary>The text, or the default when it is empty.</summary>
-		public static string sB(string text, string defaultValue) { return string.IsNullOrEmpty(text) ? defaultValue : text; }
+		public static string IfEmpty(string text, string defaultValue) { return string.IsNullOrEmpty(text) ? defaultValue : text; }
 
 		/// <summary>The text with every occurrence of the old text replaced.</summary>
-		public static string jk(string text, string oldText, string newText) { return text == null ? null : text.Replace(oldText, newText ?? ""); }
-
-		/// <summary>The text URL-encoded.</summary>
-		public static string GI(string text) { return Uri.EscapeDataString(text ?? ""); }
+		public static string Replace(string text, string oldText, string newText) { return text == null ? null : text.Replace(oldText, newText ?? ""); }
 
 		/// <summary>The message of the exception.</summary>
-		public static string WL(Exception error) { return error == null ? "" : error.Message; }
+		public static string GetMessage(Exception error) { return error == null ? "" : error.Message; }
 
 		/// <summary>The format with two values filled in.</summary>
 		public static string Uo(string format, object first, object second) { return string.Format(format, first, second); }
@@ -106,14 +103,8 @@ namespace ODataProvider
 		/// <summary>The folder of a file path ("" when it has none).</summary>
 		public static string Y(string path) { return GD(path) ? "" : (System.IO.Path.GetDirectoryName(path) ?? ""); }
 
-		/// <summary>The key a connection setting is kept under: the name in lower case ("" for null).</summary>
-		public static string Gs(string name) { return GO(name); }
-
-		/// <summary>Whether two texts are equal, case ignored.</summary>
-		public static bool sr(string first, string second) { return sN(first, second); }
-
 		/// <summary>The upper-case form of an identifier (null stays null).</summary>
-		public static string GT(string text) { return text == null ? null : text.ToUpperInvariant(); }
+		public static string ToUpperCase(string text) { return text == null ? null : text.ToUpperInvariant(); }
 
 		/// <summary>The scheme of a location ("file" of "file://c:/data", "http" of a URL), lower case; "" when it has none.</summary>
 		public static string Wm(string location)
@@ -161,7 +152,7 @@ namespace ODataProvider
 		/// <summary>The position of a text in a list, case ignored; -1 when it is not there.</summary>
 		public static int sM(string[] list, string text)
 		{
-			if (list != null) for (int index = 0; index < list.Length; index++) if (sN(list[index], text)) return index;
+			if (list != null) for (int index = 0; index < list.Length; index++) if (EqualsIgnoreCase(list[index], text)) return index;
 			return -1;
 		}
 
@@ -204,7 +195,7 @@ namespace ODataProvider
 		/// <summary>The value of a secret setting hidden ("********"); other settings unchanged.</summary>
 		public static string jS(string name, string value, string[] secretNames)
 		{
-			if (sN(name, "password") || sM(secretNames, name) > -1) return GD(value) ? value : "********";
+			if (EqualsIgnoreCase(name, "password") || sM(secretNames, name) > -1) return GD(value) ? value : "********";
 			return value;
 		}
 

@@ -144,7 +144,7 @@ namespace ODataProvider
 					try {
 						// Any attribute named isupsert that evaluates to true marks the item as an
 						// upsert.
-						if (StringHelper.sN(hr.j(i), "isupsert") && StringHelper.sh(StringHelper.bE(hr.b(i)), false)) {
+						if (StringHelper.EqualsIgnoreCase(hr.j(i), "isupsert") && StringHelper.ToBool(StringHelper.bE(hr.b(i)), false)) {
 							TK.Header.H = true;
 							break;
 						}

@@ -145,13 +145,13 @@ namespace ODataProvider
 		/// </summary>
 		protected internal override string GetFieldValue(EvdeFen.Sql.TableInfo ti, string nameComponent)
 		{
-			if(StringHelper.sN("CatalogName", nameComponent)) {
+			if(StringHelper.EqualsIgnoreCase("CatalogName", nameComponent)) {
 				return ti.GetCatalogName();
-			} else if(StringHelper.sN("SchemaName", nameComponent)) {
+			} else if(StringHelper.EqualsIgnoreCase("SchemaName", nameComponent)) {
 				return ti.GetSchemaName();
-			} else if(StringHelper.sN("TableName", nameComponent)) {
+			} else if(StringHelper.EqualsIgnoreCase("TableName", nameComponent)) {
 				return ti.GetTableName();
-			} else if(StringHelper.sN("InternalTableName", nameComponent)) {
+			} else if(StringHelper.EqualsIgnoreCase("InternalTableName", nameComponent)) {
 				// InternalTableName is read from the extra info rather than from a fixed field.
 				return ti.GetExtraInfo("InternalTableName");
 			}

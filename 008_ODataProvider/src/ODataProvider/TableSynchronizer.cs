@@ -410,7 +410,7 @@ namespace ODataProvider
 				{
 					if ((null != (this.Logger)))
 					{
-						this.Logger.Log(DatabaseProviderBase.f, "", "Unable to add the column [{0}] to the schema. {1}", new string[] { objColumnInfo.GetColumnAlias(), StringHelper.WL(objEx) });
+						this.Logger.Log(DatabaseProviderBase.f, "", "Unable to add the column [{0}] to the schema. {1}", new string[] { objColumnInfo.GetColumnAlias(), StringHelper.GetMessage(objEx) });
 					}
 					throw;
 				}
@@ -451,7 +451,7 @@ namespace ODataProvider
 					{
 						if ((null != (this.Logger)))
 						{
-							this.Logger.Log(DatabaseProviderBase.f, "", "Unable to modify the column [{0}] from the schema. {1}", new string[] { objDiffInfo.C.GetColumnAlias(), StringHelper.WL(objEx) });
+							this.Logger.Log(DatabaseProviderBase.f, "", "Unable to modify the column [{0}] from the schema. {1}", new string[] { objDiffInfo.C.GetColumnAlias(), StringHelper.GetMessage(objEx) });
 						}
 						throw;
 					}
@@ -487,7 +487,7 @@ namespace ODataProvider
 						{
 							if ((null != (this.Logger)))
 							{
-								this.Logger.Log(DatabaseProviderBase.f, "", "Unable to modify the column [{0}] data type from the schema. {1}", new string[] { objDiffInfo.C.GetColumnAlias(), StringHelper.WL(objEx) });
+								this.Logger.Log(DatabaseProviderBase.f, "", "Unable to modify the column [{0}] data type from the schema. {1}", new string[] { objDiffInfo.C.GetColumnAlias(), StringHelper.GetMessage(objEx) });
 							}
 							throw;
 						}
@@ -521,7 +521,7 @@ namespace ODataProvider
 						{
 							if ((null != (this.Logger)))
 							{
-								this.Logger.Log(DatabaseProviderBase.f, "", "Unable to modify the column [{0}] size from the schema. {1}", new string[] { objDiffInfo.C.GetColumnAlias(), StringHelper.WL(objEx) });
+								this.Logger.Log(DatabaseProviderBase.f, "", "Unable to modify the column [{0}] size from the schema. {1}", new string[] { objDiffInfo.C.GetColumnAlias(), StringHelper.GetMessage(objEx) });
 							}
 							throw;
 						}
@@ -557,7 +557,7 @@ namespace ODataProvider
 					{
 						if ((null != (this.Logger)))
 						{
-							this.Logger.Log(DatabaseProviderBase.f, "", "Unable to drop the column [{0}] from the schema. {1}", new string[] { objExtraDiffInfo.GetColumnAlias(), StringHelper.WL(objEx) });
+							this.Logger.Log(DatabaseProviderBase.f, "", "Unable to drop the column [{0}] from the schema. {1}", new string[] { objExtraDiffInfo.GetColumnAlias(), StringHelper.GetMessage(objEx) });
 						}
 						throw;
 					}

@@ -183,7 +183,7 @@ namespace ODataProvider
             {
                throw (CompileException)exception;
             }
-            throw new CompileException("TablesReader", StringHelper.WL(exception));
+            throw new CompileException("TablesReader", StringHelper.GetMessage(exception));
          }
 
          // The entry built by ReadFeed is added here unless OnStartElement found a collection with
@@ -265,7 +265,7 @@ namespace ODataProvider
                {
                   throw (CompileException)exception;
                }
-               throw new CompileException("TablesReader", StringHelper.WL(exception));
+               throw new CompileException("TablesReader", StringHelper.GetMessage(exception));
             }
          }
       }

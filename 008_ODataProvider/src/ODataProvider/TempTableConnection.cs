@@ -115,7 +115,7 @@ namespace ODataProvider {
 				try {
 					this.K (new EvdeFen.Sql.SQLQuery (parser, 1), null, 0);
 				} catch (Exception ex) {
-					this.G (DatabaseProviderBase.g, "Unable to drop the temp table[{0}], error: {1}", quotedName, StringHelper.WL (ex));
+					this.G (DatabaseProviderBase.g, "Unable to drop the temp table[{0}], error: {1}", quotedName, StringHelper.GetMessage (ex));
 				}
 			}
 			try {
@@ -130,7 +130,7 @@ namespace ODataProvider {
 				}
 				TempTableHelper.e (this, table, columns);
 			} catch (Exception ex) {
-				throw ExceptionFactory2.K (this.GetProviderName (), "Failed to create the temp table '{0}'. Error message: [{1}].", table == null ? "" : table.GetFullName (), StringHelper.WL (ex));
+				throw ExceptionFactory2.K (this.GetProviderName (), "Failed to create the temp table '{0}'. Error message: [{1}].", table == null ? "" : table.GetFullName (), StringHelper.GetMessage (ex));
 			}
 			var result = table;
 			return result;
@@ -154,13 +154,13 @@ namespace ODataProvider {
 			} finally {
 				if (columns == null || columns.Length == 0) {
 					var message = "Failed to retrieve the source table schema";
-					throw ExceptionFactory2.K (this.GetProviderName (), "Failed to merge temp table '{0}' to table '{1}'. Error message: [{2}].", tempTable.GetFullName (), this.gI (target), error != null ? StringHelper.WL (error) : message);
+					throw ExceptionFactory2.K (this.GetProviderName (), "Failed to merge temp table '{0}' to table '{1}'. Error message: [{2}].", tempTable.GetFullName (), this.gI (target), error != null ? StringHelper.GetMessage (error) : message);
 				}
 			}
 			try {
 				TempTableHelper.O (this, tempTable, columns, target);
 			} catch (Exception ex) {
-				throw ExceptionFactory2.K (this.GetProviderName (), "Failed to merge temp table '{0}' to table '{1}'. Error message: [{2}].", tempTable.GetFullName (), this.gI (target), StringHelper.WL (ex));
+				throw ExceptionFactory2.K (this.GetProviderName (), "Failed to merge temp table '{0}' to table '{1}'. Error message: [{2}].", tempTable.GetFullName (), this.gI (target), StringHelper.GetMessage (ex));
 			}
 		}
 
@@ -210,8 +210,8 @@ namespace ODataProvider {
 			var options = base.UJ ().Clone ();
 			var lowercase = this.u ("storeslowercaseidentifiers");
 			var uppercase = this.u ("storesuppercaseidentifiers");
-			options.SetStoresLowercaseIdentifiers (StringHelper.sh (lowercase, false));
-			options.SetStoresUpperCaseIdentifiers (StringHelper.sh (uppercase, false));
+			options.SetStoresLowercaseIdentifiers (StringHelper.ToBool (lowercase, false));
+			options.SetStoresUpperCaseIdentifiers (StringHelper.ToBool (uppercase, false));
 			var result = options;
 			return result;
 		}

@@ -111,7 +111,7 @@ namespace ODataProvider
 			if (dataConnection != null) {
 				try {
 					// An unreadable property leaves telemetry on, through the fallback below.
-					return !StringHelper.sh(dataConnection.GetConnectionProperty("DisableTelemetry"), false);
+					return !StringHelper.ToBool(dataConnection.GetConnectionProperty("DisableTelemetry"), false);
 				}
 				catch (Exception) {
 				}
@@ -141,7 +141,7 @@ namespace ODataProvider
 				httpManager.f(settings.Retries);
 				// With auto-detect on, the explicit proxy settings are ignored; the firewall
 				// settings still apply.
-				bool raiseErrors = StringHelper.sN(settings.ProxyAutoDetect, "true");
+				bool raiseErrors = StringHelper.EqualsIgnoreCase(settings.ProxyAutoDetect, "true");
 				if (raiseErrors) {
 					httpManager.xn("RaiseProxyReadErrors=false");
 					httpManager.xg(true);
@@ -149,22 +149,22 @@ namespace ODataProvider
 					if (!StringHelper.GD(settings.ProxyServer)) {
 						httpManager.k(settings.ProxyServer, settings.ProxyPort);
 						if (!StringHelper.GD(settings.ProxyAuthScheme)) {
-							if (StringHelper.sN(settings.ProxyAuthScheme, "basic")) {
+							if (StringHelper.EqualsIgnoreCase(settings.ProxyAuthScheme, "basic")) {
 								httpManager.xx(0);
 							}
-							else if (StringHelper.sN(settings.ProxyAuthScheme, "digest")) {
+							else if (StringHelper.EqualsIgnoreCase(settings.ProxyAuthScheme, "digest")) {
 								httpManager.xx(1);
 							}
-							else if (StringHelper.sN(settings.ProxyAuthScheme, "proprietary")) {
+							else if (StringHelper.EqualsIgnoreCase(settings.ProxyAuthScheme, "proprietary")) {
 								httpManager.xx(2);
 							}
-							else if (StringHelper.sN(settings.ProxyAuthScheme, "none")) {
+							else if (StringHelper.EqualsIgnoreCase(settings.ProxyAuthScheme, "none")) {
 								httpManager.xx(3);
 							}
-							else if (StringHelper.sN(settings.ProxyAuthScheme, "ntlm")) {
+							else if (StringHelper.EqualsIgnoreCase(settings.ProxyAuthScheme, "ntlm")) {
 								httpManager.xx(4);
 							}
-							else if (StringHelper.sN(settings.ProxyAuthScheme, "negotiate")) {
+							else if (StringHelper.EqualsIgnoreCase(settings.ProxyAuthScheme, "negotiate")) {
 								httpManager.xx(5);
 							}
 						}
@@ -175,16 +175,16 @@ namespace ODataProvider
 							httpManager.xU(settings.ProxyPassword);
 						}
 						if (!StringHelper.GD(settings.ProxySslType)) {
-							if (StringHelper.sN(settings.ProxySslType, "auto")) {
+							if (StringHelper.EqualsIgnoreCase(settings.ProxySslType, "auto")) {
 								httpManager.xL(0);
 							}
-							else if (StringHelper.sN(settings.ProxySslType, "always")) {
+							else if (StringHelper.EqualsIgnoreCase(settings.ProxySslType, "always")) {
 								httpManager.xL(1);
 							}
-							else if (StringHelper.sN(settings.ProxySslType, "never")) {
+							else if (StringHelper.EqualsIgnoreCase(settings.ProxySslType, "never")) {
 								httpManager.xL(2);
 							}
-							else if (StringHelper.sN(settings.ProxySslType, "tunnel")) {
+							else if (StringHelper.EqualsIgnoreCase(settings.ProxySslType, "tunnel")) {
 								httpManager.xL(3);
 							}
 						}
@@ -205,16 +205,16 @@ namespace ODataProvider
 					if (!StringHelper.GD(settings.FirewallPassword)) {
 						httpManager.J(settings.FirewallPassword);
 					}
-					if (StringHelper.sN(settings.FirewallType, "none")) {
+					if (StringHelper.EqualsIgnoreCase(settings.FirewallType, "none")) {
 						httpManager.D(0);
 					}
-					else if (StringHelper.sN(settings.FirewallType, "tunnel")) {
+					else if (StringHelper.EqualsIgnoreCase(settings.FirewallType, "tunnel")) {
 						httpManager.D(1);
 					}
-					else if (StringHelper.sN(settings.FirewallType, "socks4")) {
+					else if (StringHelper.EqualsIgnoreCase(settings.FirewallType, "socks4")) {
 						httpManager.D(2);
 					}
-					else if (StringHelper.sN(settings.FirewallType, "socks5")) {
+					else if (StringHelper.EqualsIgnoreCase(settings.FirewallType, "socks5")) {
 						httpManager.D(3);
 					}
 				}
@@ -329,7 +329,7 @@ namespace ODataProvider
 
 			/* ProxyPort */
 			try {
-				ret.ProxyPort = StringHelper.ss(dataConnection.GetConnectionProperty("ProxyPort"), -1);
+				ret.ProxyPort = StringHelper.ToInt(dataConnection.GetConnectionProperty("ProxyPort"), -1);
 			}
 			catch (Exception) {
 			}
@@ -378,7 +378,7 @@ namespace ODataProvider
 			
 			/* FirewallPort */
 			try {
-				ret.FirewallPort = StringHelper.ss(dataConnection.GetConnectionProperty("FirewallPort"), -1);
+				ret.FirewallPort = StringHelper.ToInt(dataConnection.GetConnectionProperty("FirewallPort"), -1);
 			}
 			catch (Exception) {
 			}

@@ -55,22 +55,22 @@ namespace ODataProvider
 			if (!StringHelper.GD(args.DL("MaxLength")))
 			{
 				// A MaxLength that cannot be parsed falls back to 2000.
-				int maxLength = StringHelper.ss(args.DL("MaxLength"), 2000);
+				int maxLength = StringHelper.ToInt(args.DL("MaxLength"), 2000);
 				requestBuilder.q(0, maxLength);
 			}
 			if (!StringHelper.GD(args.DL("PrimaryKey")))
 			{
-				bool primaryKey = StringHelper.sh(args.DL("PrimaryKey"), false);
+				bool primaryKey = StringHelper.ToBool(args.DL("PrimaryKey"), false);
 				requestBuilder.u(0, primaryKey);
 			}
 			if (!StringHelper.GD(args.DL("ReadOnly")))
 			{
-				bool readOnly = StringHelper.sh(args.DL("ReadOnly"), false);
+				bool readOnly = StringHelper.ToBool(args.DL("ReadOnly"), false);
 				requestBuilder.W(0, readOnly);
 			}
 			if (!StringHelper.GD(args.DL("Required")))
 			{
-				bool required = StringHelper.sh(args.DL("Required"), false);
+				bool required = StringHelper.ToBool(args.DL("Required"), false);
 				requestBuilder.G(0, required);
 			}
 			// Changes are staged at index 0 and committed to the list afterwards; the value 2 is
@@ -92,7 +92,7 @@ namespace ODataProvider
 		/// </summary>
 		public void WriteRowBulk(string first, string second, string third, bool flag, string fourth)
 		{
-			if (StringHelper.sN(second, columnName))
+			if (StringHelper.EqualsIgnoreCase(second, columnName))
 			{
 				columnFound = true;
 			}
@@ -113,7 +113,7 @@ namespace ODataProvider
 		}
 		public void WriteBulk(string name, int first, int second, string title, string text1, string text2, string text3, int third, string text4)
 		{
-			if (StringHelper.sN(listName, title))
+			if (StringHelper.EqualsIgnoreCase(listName, title))
 			{
 				listFound = true;
 			}

@@ -63,7 +63,7 @@ namespace ODataProvider
 							// The value is looked up by the field's name and the item index, so
 							// field "Title" of item 2 reads Title#3 style input at index 2.
 							var value = args.LQ(request.e(item), item);
-							value = !StringHelper.GD(value) ? StringHelper.bW(value) : "";
+							value = !StringHelper.GD(value) ? StringHelper.EscapeXml(value) : "";
 							var format = args.LQ("format", field);
 							if (!StringHelper.GD(format))
 							{
@@ -79,7 +79,7 @@ namespace ODataProvider
 									{
 										// Boolean values become "1" or "0"; unparsable text falls
 										// back to false and so to "0".
-										value = StringHelper.sh(value, false) ? "1" : "0";
+										value = StringHelper.ToBool(value, false) ? "1" : "0";
 									}
 								}
 							}

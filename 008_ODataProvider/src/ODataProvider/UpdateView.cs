@@ -23,7 +23,7 @@ namespace ODataProvider
 			request.Bk(args.DL("name"));
 			request.Bf(args.DL("viewid"));
 			request.Bn(args.DL("fields"));
-			request.Bt(StringHelper.sh(args.DL("isdefault"), false));
+			request.Bt(StringHelper.ToBool(args.DL("isdefault"), false));
 			request.BM(args.DL("query"));
 			request.Bo(args.DL("type"));
 			try

@@ -54,7 +54,7 @@ namespace ODataProvider
 				args.LD("result", "true");
 				// The ID lookup runs only when ReturnID is exactly "true" as judged by the
 				// helper's comparison.
-				if (!StringHelper.GD(args.DL("ReturnID")) && StringHelper.sN(args.DL("ReturnID"), "true"))
+				if (!StringHelper.GD(args.DL("ReturnID")) && StringHelper.EqualsIgnoreCase(args.DL("ReturnID"), "true"))
 				{
 					var transferred = SharePointConnectionBuilder.RunRequest(context, request.JP("TransferredData"));
 					var keys = transferred.Dw();
@@ -62,7 +62,7 @@ namespace ODataProvider
 					{
 						var key = keys[index];
 						// The document name is published both under its own key and as FileRef.
-						if (StringHelper.sN("document_name", key))
+						if (StringHelper.EqualsIgnoreCase("document_name", key))
 						{
 							args.LD("FileRef", transferred.Dk(key));
 						}

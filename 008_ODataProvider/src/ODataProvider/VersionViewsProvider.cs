@@ -29,7 +29,7 @@ namespace ODataProvider
         public void StoreVersionViewInfo()
         {
             NameValueStore c = new NameValueStore();
-            bool d = StringHelper.sh(Connection.GetConnectionProperty("usesimplenames"), false);
+            bool d = StringHelper.ToBool(Connection.GetConnectionProperty("usesimplenames"), false);
             for (int e = 0; e < PendingErrors.F(); e++)
             {
                 PropertyBag i = (PropertyBag)PendingErrors.vS(e);

@@ -329,11 +329,11 @@ namespace ODataProvider {
 			catch (Exception ex) {
 				// Parser errors that mention invalid XML are rephrased for the caller. Other
 				// errors are wrapped with the same code.
-				if (StringHelper.WL(ex).Contains("Invalid XML")) {
-					throw ErrorFactory2.e("500", "{0} Expected xml, but could not parse the response.", new object[] { StringHelper.WL(ex) });
+				if (StringHelper.GetMessage(ex).Contains("Invalid XML")) {
+					throw ErrorFactory2.e("500", "{0} Expected xml, but could not parse the response.", new object[] { StringHelper.GetMessage(ex) });
 				}
 				else {
-					throw new CompileException("500", StringHelper.WL(ex));
+					throw new CompileException("500", StringHelper.GetMessage(ex));
 				}
 			}
 		}
@@ -352,11 +352,11 @@ namespace ODataProvider {
 				xmlReader.SetValue(xml);
 			}
 			catch (Exception ex) {
-				if (StringHelper.WL(ex).Contains("Invalid XML")) {
-					throw ErrorFactory2.e("500", "{0} Expected xml, but could not parse the response.", new object[] { StringHelper.WL(ex) });
+				if (StringHelper.GetMessage(ex).Contains("Invalid XML")) {
+					throw ErrorFactory2.e("500", "{0} Expected xml, but could not parse the response.", new object[] { StringHelper.GetMessage(ex) });
 				}
 				else {
-					throw new CompileException("500", StringHelper.WL(ex));
+					throw new CompileException("500", StringHelper.GetMessage(ex));
 				}
 			}
 		}
@@ -553,7 +553,7 @@ namespace ODataProvider {
 				if (parseError is CompileException) {
 					throw (CompileException) parseError;
 				}
-				throw new CompileException("XML parsing error.", StringHelper.WL(parseError));
+				throw new CompileException("XML parsing error.", StringHelper.GetMessage(parseError));
 			}
 		}
 

@@ -98,10 +98,10 @@ namespace ODataProvider {
 			try {
 				this.parser.SetValue(markup);
 			} catch (System.Exception ex) {
-				if (StringHelper.WL(ex).Contains("Invalid XML")) {
-					throw ErrorFactory2.e("500", "{0} Expected xml, but could not parse the response.", StringHelper.WL(ex));
+				if (StringHelper.GetMessage(ex).Contains("Invalid XML")) {
+					throw ErrorFactory2.e("500", "{0} Expected xml, but could not parse the response.", StringHelper.GetMessage(ex));
 				}
-				throw new CompileException("500", StringHelper.WL(ex));
+				throw new CompileException("500", StringHelper.GetMessage(ex));
 			}
 		}
 		public virtual void EndDocument() {
@@ -233,7 +233,7 @@ namespace ODataProvider {
 									repeatPath.vQ("/").vQ(this.pathStack.GetName(level));
 								}
 								this.outputBuffer.AddColumn(wildcardPath + "[_repeatpath]", "_repeatpath", repeatPath.ToString());
-								this.outputBuffer.AddColumn(wildcardPath + "[_wildcardrepeatpath]", "_wildcardrepeatpath", StringHelper.jk(wildcardPath, "%", "*"));
+								this.outputBuffer.AddColumn(wildcardPath + "[_wildcardrepeatpath]", "_wildcardrepeatpath", StringHelper.Replace(wildcardPath, "%", "*"));
 							}
 							// After entering a wildcard section, the built path is replaced by the
 							// wildcard pattern itself. The offsets are rebuilt from each '/' in
@@ -432,7 +432,7 @@ namespace ODataProvider {
 						if (path.StartsWith(this.outputBuffer.CurrentPath() + "@")) {
 							columnName = name;
 						}
-						path = StringHelper.jk(path, JsonPathBuilder.WildcardMarker, "");
+						path = StringHelper.Replace(path, JsonPathBuilder.WildcardMarker, "");
 					}
 					this.outputBuffer.AddColumn(path, columnName, value);
 				}

@@ -522,11 +522,11 @@ set
     }
 
     public void SetConnectionProperty(String name, Object value) {
-      o.s(StringHelper.GO(name), value);
+      o.s(StringHelper.ToLowerCase(name), value);
       // Only names starting with "_modify_" are also pushed to an already created data connection.
       // Other names take effect through the option table only. A null name throws here.
       if ( g != null & name.StartsWith("_modify_") )
-    	g.SetConnectionProperty(StringHelper.GO(name), value + "");
+    	g.SetConnectionProperty(StringHelper.ToLowerCase(name), value + "");
     }
 
     /// <summary>
@@ -625,231 +625,231 @@ public void ClearWarnings() {
     private void InitializeProperties() {
       SharePointConnectionStringBuilder connString = (SharePointConnectionStringBuilder) ConnString;
       
-      if(!this.o.ContainsKey(StringHelper.GO("AuthScheme"))) {
-        this.o.s(StringHelper.GO("AuthScheme"), connString.AuthScheme.ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("AuthScheme"))) {
+        this.o.s(StringHelper.ToLowerCase("AuthScheme"), connString.AuthScheme.ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("AutoCache"))) {
-        this.o.s(StringHelper.GO("AutoCache"), ((System.Boolean) connString.AutoCache).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("AutoCache"))) {
+        this.o.s(StringHelper.ToLowerCase("AutoCache"), ((System.Boolean) connString.AutoCache).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("CacheConnection"))) {
-        this.o.s(StringHelper.GO("CacheConnection"), ((System.String) connString.CacheConnection).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("CacheConnection"))) {
+        this.o.s(StringHelper.ToLowerCase("CacheConnection"), ((System.String) connString.CacheConnection).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("CacheLocation"))) {
-        this.o.s(StringHelper.GO("CacheLocation"), ((System.String) connString.CacheLocation).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("CacheLocation"))) {
+        this.o.s(StringHelper.ToLowerCase("CacheLocation"), ((System.String) connString.CacheLocation).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("CacheMetadata"))) {
-        this.o.s(StringHelper.GO("CacheMetadata"), ((System.Boolean) connString.CacheMetadata).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("CacheMetadata"))) {
+        this.o.s(StringHelper.ToLowerCase("CacheMetadata"), ((System.Boolean) connString.CacheMetadata).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("CacheProvider"))) {
-        this.o.s(StringHelper.GO("CacheProvider"), ((System.String) connString.CacheProvider).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("CacheProvider"))) {
+        this.o.s(StringHelper.ToLowerCase("CacheProvider"), ((System.String) connString.CacheProvider).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("CacheTolerance"))) {
-        this.o.s(StringHelper.GO("CacheTolerance"), connString.CacheTolerance.ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("CacheTolerance"))) {
+        this.o.s(StringHelper.ToLowerCase("CacheTolerance"), connString.CacheTolerance.ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("CalculatedDataType"))) {
-        this.o.s(StringHelper.GO("CalculatedDataType"), connString.CalculatedDataType.ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("CalculatedDataType"))) {
+        this.o.s(StringHelper.ToLowerCase("CalculatedDataType"), connString.CalculatedDataType.ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("CallbackURL"))) {
-        this.o.s(StringHelper.GO("CallbackURL"), ((System.String) connString.CallbackURL).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("CallbackURL"))) {
+        this.o.s(StringHelper.ToLowerCase("CallbackURL"), ((System.String) connString.CallbackURL).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("ConnectionLifeTime"))) {
-        this.o.s(StringHelper.GO("ConnectionLifeTime"), connString.ConnectionLifeTime.ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("ConnectionLifeTime"))) {
+        this.o.s(StringHelper.ToLowerCase("ConnectionLifeTime"), connString.ConnectionLifeTime.ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("ContinueOnError"))) {
-        this.o.s(StringHelper.GO("ContinueOnError"), connString.ContinueOnError.ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("ContinueOnError"))) {
+        this.o.s(StringHelper.ToLowerCase("ContinueOnError"), connString.ContinueOnError.ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("CreateIDColumns"))) {
-        this.o.s(StringHelper.GO("CreateIDColumns"), ((System.Boolean) connString.CreateIDColumns).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("CreateIDColumns"))) {
+        this.o.s(StringHelper.ToLowerCase("CreateIDColumns"), ((System.Boolean) connString.CreateIDColumns).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("FirewallPassword"))) {
-        this.o.s(StringHelper.GO("FirewallPassword"), ((System.String) connString.FirewallPassword).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("FirewallPassword"))) {
+        this.o.s(StringHelper.ToLowerCase("FirewallPassword"), ((System.String) connString.FirewallPassword).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("FirewallPort"))) {
-        this.o.s(StringHelper.GO("FirewallPort"), connString.FirewallPort.ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("FirewallPort"))) {
+        this.o.s(StringHelper.ToLowerCase("FirewallPort"), connString.FirewallPort.ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("FirewallServer"))) {
-        this.o.s(StringHelper.GO("FirewallServer"), ((System.String) connString.FirewallServer).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("FirewallServer"))) {
+        this.o.s(StringHelper.ToLowerCase("FirewallServer"), ((System.String) connString.FirewallServer).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("FirewallType"))) {
-        this.o.s(StringHelper.GO("FirewallType"), connString.FirewallType.ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("FirewallType"))) {
+        this.o.s(StringHelper.ToLowerCase("FirewallType"), connString.FirewallType.ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("FirewallUser"))) {
-        this.o.s(StringHelper.GO("FirewallUser"), ((System.String) connString.FirewallUser).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("FirewallUser"))) {
+        this.o.s(StringHelper.ToLowerCase("FirewallUser"), ((System.String) connString.FirewallUser).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("FolderOption"))) {
-        this.o.s(StringHelper.GO("FolderOption"), connString.FolderOption.ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("FolderOption"))) {
+        this.o.s(StringHelper.ToLowerCase("FolderOption"), connString.FolderOption.ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("InitiateOAuth"))) {
-        this.o.s(StringHelper.GO("InitiateOAuth"), connString.InitiateOAuth.ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("InitiateOAuth"))) {
+        this.o.s(StringHelper.ToLowerCase("InitiateOAuth"), connString.InitiateOAuth.ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("KerberosKDC"))) {
-        this.o.s(StringHelper.GO("KerberosKDC"), ((System.String) connString.KerberosKDC).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("KerberosKDC"))) {
+        this.o.s(StringHelper.ToLowerCase("KerberosKDC"), ((System.String) connString.KerberosKDC).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("KerberosRealm"))) {
-        this.o.s(StringHelper.GO("KerberosRealm"), ((System.String) connString.KerberosRealm).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("KerberosRealm"))) {
+        this.o.s(StringHelper.ToLowerCase("KerberosRealm"), ((System.String) connString.KerberosRealm).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("KerberosSPN"))) {
-        this.o.s(StringHelper.GO("KerberosSPN"), ((System.String) connString.KerberosSPN).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("KerberosSPN"))) {
+        this.o.s(StringHelper.ToLowerCase("KerberosSPN"), ((System.String) connString.KerberosSPN).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("Location"))) {
-        this.o.s(StringHelper.GO("Location"), ((System.String) connString.Location).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("Location"))) {
+        this.o.s(StringHelper.ToLowerCase("Location"), ((System.String) connString.Location).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("Logfile"))) {
-        this.o.s(StringHelper.GO("Logfile"), ((System.String) connString.Logfile).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("Logfile"))) {
+        this.o.s(StringHelper.ToLowerCase("Logfile"), ((System.String) connString.Logfile).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("MaxLogFileCount"))) {
-        this.o.s(StringHelper.GO("MaxLogFileCount"), connString.MaxLogFileCount.ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("MaxLogFileCount"))) {
+        this.o.s(StringHelper.ToLowerCase("MaxLogFileCount"), connString.MaxLogFileCount.ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("MaxLogFileSize"))) {
-        this.o.s(StringHelper.GO("MaxLogFileSize"), ((System.String) connString.MaxLogFileSize).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("MaxLogFileSize"))) {
+        this.o.s(StringHelper.ToLowerCase("MaxLogFileSize"), ((System.String) connString.MaxLogFileSize).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("MaxRows"))) {
-        this.o.s(StringHelper.GO("MaxRows"), connString.MaxRows.ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("MaxRows"))) {
+        this.o.s(StringHelper.ToLowerCase("MaxRows"), connString.MaxRows.ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("OAuthAccessToken"))) {
-        this.o.s(StringHelper.GO("OAuthAccessToken"), ((System.String) connString.OAuthAccessToken).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("OAuthAccessToken"))) {
+        this.o.s(StringHelper.ToLowerCase("OAuthAccessToken"), ((System.String) connString.OAuthAccessToken).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("OAuthClientId"))) {
-        this.o.s(StringHelper.GO("OAuthClientId"), ((System.String) connString.OAuthClientId).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("OAuthClientId"))) {
+        this.o.s(StringHelper.ToLowerCase("OAuthClientId"), ((System.String) connString.OAuthClientId).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("OAuthClientSecret"))) {
-        this.o.s(StringHelper.GO("OAuthClientSecret"), ((System.String) connString.OAuthClientSecret).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("OAuthClientSecret"))) {
+        this.o.s(StringHelper.ToLowerCase("OAuthClientSecret"), ((System.String) connString.OAuthClientSecret).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("OAuthSettingsLocation"))) {
-        this.o.s(StringHelper.GO("OAuthSettingsLocation"), ((System.String) connString.OAuthSettingsLocation).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("OAuthSettingsLocation"))) {
+        this.o.s(StringHelper.ToLowerCase("OAuthSettingsLocation"), ((System.String) connString.OAuthSettingsLocation).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("OAuthVerifier"))) {
-        this.o.s(StringHelper.GO("OAuthVerifier"), ((System.String) connString.OAuthVerifier).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("OAuthVerifier"))) {
+        this.o.s(StringHelper.ToLowerCase("OAuthVerifier"), ((System.String) connString.OAuthVerifier).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("Offline"))) {
-        this.o.s(StringHelper.GO("Offline"), ((System.Boolean) connString.Offline).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("Offline"))) {
+        this.o.s(StringHelper.ToLowerCase("Offline"), ((System.Boolean) connString.Offline).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("Other"))) {
-        this.o.s(StringHelper.GO("Other"), ((System.String) connString.Other).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("Other"))) {
+        this.o.s(StringHelper.ToLowerCase("Other"), ((System.String) connString.Other).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("PageSize"))) {
-        this.o.s(StringHelper.GO("PageSize"), connString.PageSize.ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("PageSize"))) {
+        this.o.s(StringHelper.ToLowerCase("PageSize"), connString.PageSize.ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("Password"))) {
-        this.o.s(StringHelper.GO("Password"), ((System.String) connString.Password).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("Password"))) {
+        this.o.s(StringHelper.ToLowerCase("Password"), ((System.String) connString.Password).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("PoolIdleTimeout"))) {
-        this.o.s(StringHelper.GO("PoolIdleTimeout"), connString.PoolIdleTimeout.ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("PoolIdleTimeout"))) {
+        this.o.s(StringHelper.ToLowerCase("PoolIdleTimeout"), connString.PoolIdleTimeout.ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("PoolMaxSize"))) {
-        this.o.s(StringHelper.GO("PoolMaxSize"), connString.PoolMaxSize.ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("PoolMaxSize"))) {
+        this.o.s(StringHelper.ToLowerCase("PoolMaxSize"), connString.PoolMaxSize.ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("PoolMinSize"))) {
-        this.o.s(StringHelper.GO("PoolMinSize"), connString.PoolMinSize.ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("PoolMinSize"))) {
+        this.o.s(StringHelper.ToLowerCase("PoolMinSize"), connString.PoolMinSize.ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("PoolWaitTime"))) {
-        this.o.s(StringHelper.GO("PoolWaitTime"), connString.PoolWaitTime.ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("PoolWaitTime"))) {
+        this.o.s(StringHelper.ToLowerCase("PoolWaitTime"), connString.PoolWaitTime.ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("ProxyAuthScheme"))) {
-        this.o.s(StringHelper.GO("ProxyAuthScheme"), connString.ProxyAuthScheme.ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("ProxyAuthScheme"))) {
+        this.o.s(StringHelper.ToLowerCase("ProxyAuthScheme"), connString.ProxyAuthScheme.ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("ProxyAutoDetect"))) {
-        this.o.s(StringHelper.GO("ProxyAutoDetect"), ((System.Boolean) connString.ProxyAutoDetect).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("ProxyAutoDetect"))) {
+        this.o.s(StringHelper.ToLowerCase("ProxyAutoDetect"), ((System.Boolean) connString.ProxyAutoDetect).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("ProxyExceptions"))) {
-        this.o.s(StringHelper.GO("ProxyExceptions"), ((System.String) connString.ProxyExceptions).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("ProxyExceptions"))) {
+        this.o.s(StringHelper.ToLowerCase("ProxyExceptions"), ((System.String) connString.ProxyExceptions).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("ProxyPassword"))) {
-        this.o.s(StringHelper.GO("ProxyPassword"), ((System.String) connString.ProxyPassword).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("ProxyPassword"))) {
+        this.o.s(StringHelper.ToLowerCase("ProxyPassword"), ((System.String) connString.ProxyPassword).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("ProxyPort"))) {
-        this.o.s(StringHelper.GO("ProxyPort"), connString.ProxyPort.ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("ProxyPort"))) {
+        this.o.s(StringHelper.ToLowerCase("ProxyPort"), connString.ProxyPort.ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("ProxyServer"))) {
-        this.o.s(StringHelper.GO("ProxyServer"), ((System.String) connString.ProxyServer).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("ProxyServer"))) {
+        this.o.s(StringHelper.ToLowerCase("ProxyServer"), ((System.String) connString.ProxyServer).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("ProxySSLType"))) {
-        this.o.s(StringHelper.GO("ProxySSLType"), connString.ProxySSLType.ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("ProxySSLType"))) {
+        this.o.s(StringHelper.ToLowerCase("ProxySSLType"), connString.ProxySSLType.ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("ProxyUser"))) {
-        this.o.s(StringHelper.GO("ProxyUser"), ((System.String) connString.ProxyUser).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("ProxyUser"))) {
+        this.o.s(StringHelper.ToLowerCase("ProxyUser"), ((System.String) connString.ProxyUser).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("PseudoColumns"))) {
-        this.o.s(StringHelper.GO("PseudoColumns"), ((System.String) connString.PseudoColumns).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("PseudoColumns"))) {
+        this.o.s(StringHelper.ToLowerCase("PseudoColumns"), ((System.String) connString.PseudoColumns).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("Readonly"))) {
-        this.o.s(StringHelper.GO("Readonly"), ((System.Boolean) connString.Readonly).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("Readonly"))) {
+        this.o.s(StringHelper.ToLowerCase("Readonly"), ((System.Boolean) connString.Readonly).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("RTK"))) {
-        this.o.s(StringHelper.GO("RTK"), ((System.String) connString.RTK).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("RTK"))) {
+        this.o.s(StringHelper.ToLowerCase("RTK"), ((System.String) connString.RTK).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("Schema"))) {
-        this.o.s(StringHelper.GO("Schema"), ((System.String) connString.Schema).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("Schema"))) {
+        this.o.s(StringHelper.ToLowerCase("Schema"), ((System.String) connString.Schema).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("SharePointEdition"))) {
-        this.o.s(StringHelper.GO("SharePointEdition"), connString.SharePointEdition.ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("SharePointEdition"))) {
+        this.o.s(StringHelper.ToLowerCase("SharePointEdition"), connString.SharePointEdition.ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("ShowHiddenColumns"))) {
-        this.o.s(StringHelper.GO("ShowHiddenColumns"), ((System.Boolean) connString.ShowHiddenColumns).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("ShowHiddenColumns"))) {
+        this.o.s(StringHelper.ToLowerCase("ShowHiddenColumns"), ((System.Boolean) connString.ShowHiddenColumns).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("ShowPredefinedColumns"))) {
-        this.o.s(StringHelper.GO("ShowPredefinedColumns"), ((System.Boolean) connString.ShowPredefinedColumns).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("ShowPredefinedColumns"))) {
+        this.o.s(StringHelper.ToLowerCase("ShowPredefinedColumns"), ((System.Boolean) connString.ShowPredefinedColumns).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("ShowVersionViews"))) {
-        this.o.s(StringHelper.GO("ShowVersionViews"), ((System.Boolean) connString.ShowVersionViews).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("ShowVersionViews"))) {
+        this.o.s(StringHelper.ToLowerCase("ShowVersionViews"), ((System.Boolean) connString.ShowVersionViews).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("SSLClientCert"))) {
-        this.o.s(StringHelper.GO("SSLClientCert"), ((System.String) connString.SSLClientCert).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("SSLClientCert"))) {
+        this.o.s(StringHelper.ToLowerCase("SSLClientCert"), ((System.String) connString.SSLClientCert).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("SSLClientCertPassword"))) {
-        this.o.s(StringHelper.GO("SSLClientCertPassword"), ((System.String) connString.SSLClientCertPassword).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("SSLClientCertPassword"))) {
+        this.o.s(StringHelper.ToLowerCase("SSLClientCertPassword"), ((System.String) connString.SSLClientCertPassword).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("SSLClientCertSubject"))) {
-        this.o.s(StringHelper.GO("SSLClientCertSubject"), ((System.String) connString.SSLClientCertSubject).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("SSLClientCertSubject"))) {
+        this.o.s(StringHelper.ToLowerCase("SSLClientCertSubject"), ((System.String) connString.SSLClientCertSubject).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("SSLClientCertType"))) {
-        this.o.s(StringHelper.GO("SSLClientCertType"), ((System.String) connString.SSLClientCertType).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("SSLClientCertType"))) {
+        this.o.s(StringHelper.ToLowerCase("SSLClientCertType"), ((System.String) connString.SSLClientCertType).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("SSLServerCert"))) {
-        this.o.s(StringHelper.GO("SSLServerCert"), ((System.String) connString.SSLServerCert).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("SSLServerCert"))) {
+        this.o.s(StringHelper.ToLowerCase("SSLServerCert"), ((System.String) connString.SSLServerCert).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("SSODomain"))) {
-        this.o.s(StringHelper.GO("SSODomain"), ((System.String) connString.SSODomain).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("SSODomain"))) {
+        this.o.s(StringHelper.ToLowerCase("SSODomain"), ((System.String) connString.SSODomain).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("STSURL"))) {
-        this.o.s(StringHelper.GO("STSURL"), ((System.String) connString.STSURL).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("STSURL"))) {
+        this.o.s(StringHelper.ToLowerCase("STSURL"), ((System.String) connString.STSURL).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("SupportEnhancedSQL"))) {
-        this.o.s(StringHelper.GO("SupportEnhancedSQL"), ((System.Boolean) connString.SupportEnhancedSQL).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("SupportEnhancedSQL"))) {
+        this.o.s(StringHelper.ToLowerCase("SupportEnhancedSQL"), ((System.Boolean) connString.SupportEnhancedSQL).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("Tables"))) {
-        this.o.s(StringHelper.GO("Tables"), ((System.String) connString.Tables).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("Tables"))) {
+        this.o.s(StringHelper.ToLowerCase("Tables"), ((System.String) connString.Tables).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("Timeout"))) {
-        this.o.s(StringHelper.GO("Timeout"), connString.Timeout.ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("Timeout"))) {
+        this.o.s(StringHelper.ToLowerCase("Timeout"), connString.Timeout.ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("URL"))) {
-        this.o.s(StringHelper.GO("URL"), ((System.String) connString.URL).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("URL"))) {
+        this.o.s(StringHelper.ToLowerCase("URL"), ((System.String) connString.URL).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("UseConnectionPooling"))) {
-        this.o.s(StringHelper.GO("UseConnectionPooling"), ((System.Boolean) connString.UseConnectionPooling).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("UseConnectionPooling"))) {
+        this.o.s(StringHelper.ToLowerCase("UseConnectionPooling"), ((System.Boolean) connString.UseConnectionPooling).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("UseDisplayNames"))) {
-        this.o.s(StringHelper.GO("UseDisplayNames"), ((System.Boolean) connString.UseDisplayNames).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("UseDisplayNames"))) {
+        this.o.s(StringHelper.ToLowerCase("UseDisplayNames"), ((System.Boolean) connString.UseDisplayNames).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("User"))) {
-        this.o.s(StringHelper.GO("User"), ((System.String) connString.User).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("User"))) {
+        this.o.s(StringHelper.ToLowerCase("User"), ((System.String) connString.User).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("UseSimpleNames"))) {
-        this.o.s(StringHelper.GO("UseSimpleNames"), ((System.Boolean) connString.UseSimpleNames).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("UseSimpleNames"))) {
+        this.o.s(StringHelper.ToLowerCase("UseSimpleNames"), ((System.Boolean) connString.UseSimpleNames).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("UseSSO"))) {
-        this.o.s(StringHelper.GO("UseSSO"), ((System.Boolean) connString.UseSSO).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("UseSSO"))) {
+        this.o.s(StringHelper.ToLowerCase("UseSSO"), ((System.Boolean) connString.UseSSO).ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("Verbosity"))) {
-        this.o.s(StringHelper.GO("Verbosity"), connString.Verbosity.ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("Verbosity"))) {
+        this.o.s(StringHelper.ToLowerCase("Verbosity"), connString.Verbosity.ToString());
       }
-      if(!this.o.ContainsKey(StringHelper.GO("Views"))) {
-        this.o.s(StringHelper.GO("Views"), ((System.String) connString.Views).ToString());
+      if(!this.o.ContainsKey(StringHelper.ToLowerCase("Views"))) {
+        this.o.s(StringHelper.ToLowerCase("Views"), ((System.String) connString.Views).ToString());
       }
       // Undocumented properties are written unconditionally and may overwrite earlier entries with
       // the same name.
-      foreach(KeyValuePair<String, String> kvp in connString.UndocumentedProperties) {this.o.s(StringHelper.GO(kvp.Key), kvp.Value);}
+      foreach(KeyValuePair<String, String> kvp in connString.UndocumentedProperties) {this.o.s(StringHelper.ToLowerCase(kvp.Key), kvp.Value);}
     }
   }
   internal sealed class SharePointConnectionExtraValues : LicenseProvider {
