@@ -82,7 +82,7 @@ namespace ODataProvider
 		/// <summary>UseBulkOperation: whether the statement's BULK_* keyword asks for the bulk form.</summary>
 		protected internal virtual bool AS()
 		{
-			return StringHelper.sc(azl.GetBatchKeywords(t.GetStatement()), "BULK_UPDATE") && !StringHelper.EqualsIgnoreCase("General", azl.GetDbOptionString(DbOptions.BatchOperationMode));
+			return StringHelper.ContainsIgnoreCase(azl.GetBatchKeywords(t.GetStatement()), "BULK_UPDATE") && !StringHelper.EqualsIgnoreCase("General", azl.GetDbOptionString(DbOptions.BatchOperationMode));
 		}
 	}
 
@@ -101,7 +101,7 @@ namespace ODataProvider
 
 		protected internal override bool AS()
 		{
-			return StringHelper.sc(azl.GetBatchKeywords(t.GetStatement()), "BULK_INSERT") && !StringHelper.EqualsIgnoreCase("General", azl.GetDbOptionString(DbOptions.BatchOperationMode));
+			return StringHelper.ContainsIgnoreCase(azl.GetBatchKeywords(t.GetStatement()), "BULK_INSERT") && !StringHelper.EqualsIgnoreCase("General", azl.GetDbOptionString(DbOptions.BatchOperationMode));
 		}
 	}
 

@@ -777,7 +777,7 @@ namespace ODataProvider
 	internal static partial class StringHelper
 	{
 		/// <summary>The text as UTF-8 bytes.</summary>
-		public static byte[] WE(string text) { return text == null ? null : Encoding.UTF8.GetBytes(text); }
+		public static byte[] ToUtf8Bytes(string text) { return text == null ? null : Encoding.UTF8.GetBytes(text); }
 
 		/// <summary>UTF-8 bytes as text.</summary>
 		public static string Wq(byte[] data) { return data == null ? null : Encoding.UTF8.GetString(data); }
@@ -798,10 +798,10 @@ namespace ODataProvider
 		public static string jP(byte[] data, int offset, int length) { return Encoding.UTF8.GetString(data, offset, length); }
 
 		/// <summary>Bytes as base64.</summary>
-		public static string bh(byte[] data) { return Convert.ToBase64String(data ?? new byte[0]); }
+		public static string ToBase64(byte[] data) { return Convert.ToBase64String(data ?? new byte[0]); }
 
 		/// <summary>The UTF-8 bytes of the text as base64.</summary>
-		public static string bu(string text) { return bh(WE(text ?? "")); }
+		public static string bu(string text) { return ToBase64(ToUtf8Bytes(text ?? "")); }
 
 		/// <summary>Base64 text as bytes.</summary>
 		public static byte[] bC(string text) { return Convert.FromBase64String(text ?? ""); }
@@ -821,12 +821,12 @@ namespace ODataProvider
 		/// <summary>A certificate setting: the text of the file it names, else the value itself.</summary>
 		public static string F(string value, bool binary)
 		{
-			if (!GD(value) && j(value) && File.Exists(value)) return binary ? bh(File.ReadAllBytes(value)) : File.ReadAllText(value);
+			if (!GD(value) && j(value) && File.Exists(value)) return binary ? ToBase64(File.ReadAllBytes(value)) : File.ReadAllText(value);
 			return value;
 		}
 
 		/// <summary>The text with its XML character references decoded (&amp;lt; &amp;gt; &amp;amp; &amp;quot; &amp;apos;, and numeric ones when asked).</summary>
-		public static string sL(string text, bool numeric)
+		public static string DecodeXmlReferences(string text, bool numeric)
 		{
 			if (text == null || text.IndexOf('&') < 0) return text;
 			string decoded = System.Text.RegularExpressions.Regex.Replace(text, "&(lt|gt|quot|apos|#[0-9]+|#x[0-9a-fA-F]+);", m =>
@@ -881,7 +881,7 @@ namespace ODataProvider
 		/// <summary>Keeps downloaded data: in the file when one is named, else as the FileData output (base64).</summary>
 		public static void j(CommandArguments args, byte[] data, string file)
 		{
-			if (GD(file)) args.LD("FileData", bh(data));
+			if (GD(file)) args.LD("FileData", ToBase64(data));
 			else File.WriteAllBytes(file, data ?? new byte[0]);
 		}
 
@@ -895,7 +895,7 @@ namespace ODataProvider
 		}
 
 		/// <summary>The text as a JSON string (quoted, escaped).</summary>
-		public static string bx(string text)
+		public static string QuoteJson(string text)
 		{
 			if (text == null) return "null";
 			StringBuilder quoted = new StringBuilder("\"");
@@ -918,7 +918,7 @@ namespace ODataProvider
 		}
 
 		/// <summary>A JSON value: the text quoted as a string when asked, else as it is (a number or literal).</summary>
-		public static string sx(string text, bool quote) { return quote ? bx(text) : text; }
+		public static string sx(string text, bool quote) { return quote ? QuoteJson(text) : text; }
 
 		/// <summary>The text split at the character, the pieces trimmed or not.</summary>
 		public static string[] jC(string text, bool trim, char separator)
@@ -969,7 +969,7 @@ namespace ODataProvider
 			return values;
 		}
 
-		public static string Uo(string format, object first, object second, object third) { return string.Format(format, first, second, third); }
+		public static string Format(string format, object first, object second, object third) { return string.Format(format, first, second, third); }
 
 		/// <summary>
 		/// The text with the values of the named parameters hidden: "name=value" in a URL or form,

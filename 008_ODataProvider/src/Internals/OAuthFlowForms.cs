@@ -34,7 +34,7 @@ namespace ODataProvider
 		public static string Normalize(string text) { return text ?? ""; }
 
 		/// <summary>The text's UTF-8 bytes, and bytes, in base64url without padding (the parts of a JWT).</summary>
-		public static string bT(string text) { return bs(WE(text ?? "")); }
+		public static string bT(string text) { return bs(ToUtf8Bytes(text ?? "")); }
 		/// <summary>A value the callback relay sent encoded (melmetro=true): base64 (or base64url) of its UTF-8 text.</summary>
 		public static string bY(string text)
 		{

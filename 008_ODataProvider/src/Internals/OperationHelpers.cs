@@ -21,7 +21,7 @@ namespace ODataProvider
 		}
 
 		/// <summary>The boolean as the item values write it ("true", "false").</summary>
-		public static string Gh(bool value) { return value ? "true" : "false"; }
+		public static string FormatBool(bool value) { return value ? "true" : "false"; }
 
 		/// <summary>The text escaped for XML (quotes too where quoted).</summary>
 		public static string jv(string text, bool keepLineBreaks, bool quoted)
@@ -36,8 +36,6 @@ namespace ODataProvider
 			if (append) File.AppendAllText(file, text);
 			else File.WriteAllText(file, text);
 		}
-
-		public static int ToInt(string text) { return GR(text); }
 
 		/// <summary>The first text that is not empty, else the second.</summary>
 		public static string Coalesce(string first, string second) { return GD(first) ? second : first; }

@@ -25,10 +25,10 @@ namespace ODataProvider
 		}
 
 		/// <summary>The URL-encoded text decoded.</summary>
-		public static string GN(string text) { return text == null ? null : Uri.UnescapeDataString(text.Replace("+", " ")); }
+		public static string UrlDecode(string text) { return text == null ? null : Uri.UnescapeDataString(text.Replace("+", " ")); }
 
 		/// <summary>The text as an integer, 0 when it is not one.</summary>
-		public static int GR(string text) { return (int)BooleanParser.m(text); }
+		public static int ToInt(string text) { return (int)BooleanParser.m(text); }
 
 		/// <summary>
 		/// Whether the provider runs on Google App Engine, where the operations must send through the
@@ -40,8 +40,8 @@ namespace ODataProvider
 		public static bool usePlatformHttpClient() { return b(); }
 		public static void preparePlatformHttpClient(CommandArguments args, object listener) { UL(args, listener); }
 		public static string toText(string value) { return value ?? ""; }
-		public static int toInt(string value) { return GR(value); }
-		public static string format(string text, string[] values) { return Uo(text, values); }
+		public static int toInt(string value) { return ToInt(value); }
+		public static string format(string text, string[] values) { return Format(text, values); }
 		public static bool toBoolean(string value, bool defaultValue) { return ToBool(value, defaultValue); }
 		public static string valueOf(string value) { return value; }
 

@@ -473,7 +473,7 @@ namespace ODataProvider
 	internal static partial class StringHelper
 	{
 		/// <summary>Whether the text begins with the prefix (case ignored when asked).</summary>
-		public static bool u(string text, string prefix, bool ignoreCase)
+		public static bool StartsWith(string text, string prefix, bool ignoreCase)
 		{
 			return text != null && prefix != null && text.StartsWith(prefix, ignoreCase ? StringComparison.OrdinalIgnoreCase : StringComparison.Ordinal);
 		}

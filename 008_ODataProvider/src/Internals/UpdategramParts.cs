@@ -160,7 +160,7 @@ namespace ODataProvider
 		private static readonly System.Text.RegularExpressions.Regex reference = new System.Text.RegularExpressions.Regex("&(#x[0-9a-fA-F]+|#[0-9]+|lt|gt|amp|quot|apos);");
 
 		/// <summary>A text with its XML character and entity references replaced by their characters.</summary>
-		public static string bE(string text)
+		public static string DecodeXmlEntities(string text)
 		{
 			if (text == null) return null;
 			return reference.Replace(text, delegate (System.Text.RegularExpressions.Match m)

@@ -32,7 +32,7 @@ throw ErrorMessages.CreateError("SharePoint Exception","Your parameter names and
 try {
 if(!StringHelper.GD(args.DL("subfolder")))writer.Pe("Subfolder="+args.DL("subfolder"));
 if(!StringHelper.GD(args.DL("itemcount"))) {
-var itemCount=StringHelper.GR(args.DL("itemcount"));
+var itemCount=StringHelper.ToInt(args.DL("itemcount"));
 int row=0;
 // In bulk mode each row takes the same fieldname# columns; a row's value is read from the input
 // named after the field, at that row's index, with format# chosen by column.

@@ -50,7 +50,7 @@ namespace ODataProvider
                 // element.
                 if (!StringHelper.GD(where))
                 {
-                    whereXml = StringHelper.Uo("<Where>{0}</Where>", new string[] { where });
+                    whereXml = StringHelper.Format("<Where>{0}</Where>", new string[] { where });
                 }
 
                 string orderXml = "";
@@ -75,7 +75,7 @@ namespace ODataProvider
                         // in SQL.
                         columnName = info.GetExtraInfo("internalcolumnname");
                         string ascending = spec.GetOrder() == SqlOrderType.ASC ? "True" : "False";
-                        orderXml = orderXml + StringHelper.Uo("<FieldRef Name='{0}' Ascending='{1}'/>", new string[] { columnName, ascending });
+                        orderXml = orderXml + StringHelper.Format("<FieldRef Name='{0}' Ascending='{1}'/>", new string[] { columnName, ascending });
                     }
 
                     // If every ORDER BY item was skipped, ID ordering is used only when defaults
@@ -297,7 +297,7 @@ namespace ODataProvider
         {
             if (operatorName.Equals("IsNull") || operatorName.Equals("IsNotNull"))
             {
-                return StringHelper.Uo("<{0}><FieldRef Name='{1}'/></{0}>", new string[] { operatorName, fieldName });
+                return StringHelper.Format("<{0}><FieldRef Name='{1}'/></{0}>", new string[] { operatorName, fieldName });
             }
 
             // Online servers take an In element with a Values list. On-premises servers get a
@@ -308,19 +308,19 @@ namespace ODataProvider
                 CamlStringBuilder builder = new CamlStringBuilder();
                 if (IsOnline(version))
                 {
-                    builder.vQ(StringHelper.Uo("<{0}><FieldRef Name='{1}'/><Values>", new string[] { operatorName, fieldName }));
+                    builder.vQ(StringHelper.Format("<{0}><FieldRef Name='{1}'/><Values>", new string[] { operatorName, fieldName }));
                     for (int i = 0; i < values.G(); i++)
                     {
-                        builder.vQ(StringHelper.Uo("<Value Type='{0}'>{1}</Value>", new string[] { valueType, StringHelper.EscapeXml(values.Cy(i)) }));
+                        builder.vQ(StringHelper.Format("<Value Type='{0}'>{1}</Value>", new string[] { valueType, StringHelper.EscapeXml(values.Cy(i)) }));
                     }
-                    builder.vQ(StringHelper.Uo("</Values></{0}>", new string[] { operatorName }));
+                    builder.vQ(StringHelper.Format("</Values></{0}>", new string[] { operatorName }));
                 }
                 else
                 {
                     for (int i = 0; i < values.G(); i++)
                     {
-                        builder.vQ(StringHelper.Uo("<Eq><FieldRef Name='{0}'/>", new string[] { fieldName }));
-                        builder.vQ(StringHelper.Uo("<Value Type='{0}'>{1}</Value></Eq>", new string[] { valueType, StringHelper.EscapeXml(values.Cy(i)) }));
+                        builder.vQ(StringHelper.Format("<Eq><FieldRef Name='{0}'/>", new string[] { fieldName }));
+                        builder.vQ(StringHelper.Format("<Value Type='{0}'>{1}</Value></Eq>", new string[] { valueType, StringHelper.EscapeXml(values.Cy(i)) }));
                         if (i > 0)
                         {
                             builder.AS(0, "<Or>");
@@ -336,20 +336,20 @@ namespace ODataProvider
             {
                 // Without IncludeTimeValue the server compares dates only; StorageTZ marks the
                 // value as being in storage time zone.
-                valueXml = StringHelper.Uo("<Value IncludeTimeValue='TRUE' StorageTZ='TRUE' Type='{0}'>{1}</Value>", new string[] { valueType, StringHelper.EscapeXml(values.Cy(0)) });
+                valueXml = StringHelper.Format("<Value IncludeTimeValue='TRUE' StorageTZ='TRUE' Type='{0}'>{1}</Value>", new string[] { valueType, StringHelper.EscapeXml(values.Cy(0)) });
             }
             else
             {
-                valueXml = StringHelper.Uo("<Value Type='{0}'>{1}</Value>", new string[] { valueType, StringHelper.EscapeXml(values.Cy(0)) });
+                valueXml = StringHelper.Format("<Value Type='{0}'>{1}</Value>", new string[] { valueType, StringHelper.EscapeXml(values.Cy(0)) });
             }
 
             // Lookup, user and taxonomy id columns compare by the referenced item's numeric id
             // instead of its display text.
             if (valueType.Equals("user_id") || valueType.Equals("lookup_id") || valueType.Equals("taxonomyfieldtype_id"))
             {
-                return StringHelper.Uo("<{0}><FieldRef Name='{1}' LookupId='TRUE'/>{2}</{0}>", new string[] { operatorName, fieldName, valueXml });
+                return StringHelper.Format("<{0}><FieldRef Name='{1}' LookupId='TRUE'/>{2}</{0}>", new string[] { operatorName, fieldName, valueXml });
             }
-            return StringHelper.Uo("<{0}><FieldRef Name='{1}'/>{2}</{0}>", new string[] { operatorName, fieldName, valueXml });
+            return StringHelper.Format("<{0}><FieldRef Name='{1}'/>{2}</{0}>", new string[] { operatorName, fieldName, valueXml });
         }
 
         private static bool IsOnline(string version)

@@ -92,7 +92,7 @@ namespace ODataProvider
 		{
 			// Bulk mode needs the statement hint BULK_DELETE and a BatchOperationMode other than
 			// "General".
-			return StringHelper.sc(azl.Nc(t.GetStatement()), "BULK_DELETE") && !StringHelper.EqualsIgnoreCase("General", azl.NU(DbOptions.BatchOperationMode));
+			return StringHelper.ContainsIgnoreCase(azl.Nc(t.GetStatement()), "BULK_DELETE") && !StringHelper.EqualsIgnoreCase("General", azl.NU(DbOptions.BatchOperationMode));
 		}
 	}
 }

@@ -32,7 +32,7 @@ if(!ar){
 				ar = ad.R(af.W());
 				if(ar){
 					ad.Y(af.W());
-					string ag = StringHelper.sL(ad.x(), true);
+					string ag = StringHelper.DecodeXmlReferences(ad.x(), true);
 					ar = StringHelper.EqualsIgnoreCase(af.O(), "CONTAINS");
 					if(ar){
 						ar = ag.Contains(af.F());
@@ -57,7 +57,7 @@ if(!ar){
 				ar = ad.R(ah);
 				if(ar){
 					ad.Y(ah);
-					string ag = ad.b() == JsonValueType.Null ? null : StringHelper.sL(ad.x(), true);
+					string ag = ad.b() == JsonValueType.Null ? null : StringHelper.DecodeXmlReferences(ad.x(), true);
 					ar = StringHelper.GD(ag);
 					if(!ar){
 						ar = aa.X() > 0;
@@ -80,7 +80,7 @@ if(!ar){
 				ar = ad.R(aj);
 				if(ar){
 					ad.Y(aj);
-					string ag = StringHelper.sL(ad.x(), true);
+					string ag = StringHelper.DecodeXmlReferences(ad.x(), true);
 					ar = StringHelper.GD(ag) || ac.Contains(ag);
 					if(!ar){
 						// Each message ends with a period and a space, so "Denied" becomes
@@ -106,7 +106,7 @@ if(!ar){
 						ar = ak.CheckValue(af.W());
 						if(ar){
 							ak.SetStringValue(af.W());
-							string ag = StringHelper.sL(ak.GetStringJq(), true);
+							string ag = StringHelper.DecodeXmlReferences(ak.GetStringJq(), true);
 							ar = StringHelper.EqualsIgnoreCase(af.O(), "CONTAINS");
 							if(ar){
 								ar = ag.Contains(af.F());
@@ -143,10 +143,10 @@ if(!ar){
 							string ag = "";
 							ar = am != null;
 							if(ar){
-								ag = StringHelper.bE(ak.ParseValue(am));
+								ag = StringHelper.DecodeXmlEntities(ak.ParseValue(am));
 							}
 							else{
-								ag = StringHelper.bE(ak.GetStringJq());
+								ag = StringHelper.DecodeXmlEntities(ak.GetStringJq());
 							}
 							ar = StringHelper.GD(ag);
 							if(!ar){
@@ -181,10 +181,10 @@ if(!ar){
 							string ag = "";
 							ar = am != null;
 							if(ar){
-								ag = StringHelper.bE(ak.ParseValue(am));
+								ag = StringHelper.DecodeXmlEntities(ak.ParseValue(am));
 							}
 							else{
-								ag = StringHelper.bE(ak.GetStringJq());
+								ag = StringHelper.DecodeXmlEntities(ak.GetStringJq());
 							}
 							ar = StringHelper.GD(ag) || ac.Contains(ag);
 							if(!ar){
@@ -616,7 +616,7 @@ private bool AddAttributeValues(string d, string g, bool k, int n, NameValueStor
 			}
 			av = !k;
 			if(!av){
-				ac = StringHelper.Gz(ac);
+				ac = StringHelper.DecodeXmlName(ac);
 				x = ac + "=\"" + x + "\"";
 			}
 			av = p.r(ac) != null;
@@ -705,7 +705,7 @@ private bool AddAttributeValues(string d, string g, bool k, int n, NameValueStor
 						aa = true;
 						av = !k;
 						if(!av){
-							ac = StringHelper.Gz(ac);
+							ac = StringHelper.DecodeXmlName(ac);
 							x = ac + "=\"" + x + "\"";
 						}
 						break;
@@ -719,7 +719,7 @@ private bool AddAttributeValues(string d, string g, bool k, int n, NameValueStor
 					x = GetNodeText();
 				}
 			}
-			string at = StringHelper.Gz(TrimLeadingMarker(g));
+			string at = StringHelper.DecodeXmlName(TrimLeadingMarker(g));
 			av = !ap;
 			if(!av){
 				at = aq;

@@ -76,7 +76,7 @@ namespace ODataProvider {
             try {
                 byte[] certificateData = null;
                 if (!StringHelper.GD(certificate)){
-                    certificateData = StringHelper.WE(certificate);
+                    certificateData = StringHelper.ToUtf8Bytes(certificate);
                 } else{
                     certificateData = CryptoHelper2.Decrypt(StringHelper.Wq(keyPlaceholder), encryptedCertificate);
                 }
@@ -107,7 +107,7 @@ namespace ODataProvider {
                     string version = StringHelper.IfEmpty(this.context.GetVersion(), "1.0");
                     if ((version.Equals("1.0")&&pair[0].Equals("oauth_verifier"))||(version.Equals("2.0")&&pair[0].Equals("code"))){
                         try {
-                            string verifier = StringHelper.GN(pair[1]);
+                            string verifier = StringHelper.UrlDecode(pair[1]);
                             if (encoded){
                                 verifier = StringHelper.bY(verifier);
                             }
@@ -129,7 +129,7 @@ namespace ODataProvider {
                     string[] pair = StringHelper.jC(pairs[i], true, '=');
                     if (pair.Length > 1){
                         try {
-                            pair[1] = StringHelper.GN(pair[1]);
+                            pair[1] = StringHelper.UrlDecode(pair[1]);
                         } catch (CompileException){}
                         this.context.GetResponseParameters().s(pair[0], pair[1]);
                     }
@@ -151,9 +151,9 @@ namespace ODataProvider {
                         if (pair[0].Equals("access_token")){
                             try {
                                 if (encoded){
-                                    this.context.SetToken(StringHelper.bY(StringHelper.GN(pair[1])));
+                                    this.context.SetToken(StringHelper.bY(StringHelper.UrlDecode(pair[1])));
                                 } else{
-                                    this.context.SetToken(StringHelper.GN(pair[1]));
+                                    this.context.SetToken(StringHelper.UrlDecode(pair[1]));
                                 }
                             } catch (System.Exception){}
                             accessToken = pair[1];
@@ -161,13 +161,13 @@ namespace ODataProvider {
 
                         if (pair[0].Equals("refresh_token")){
                             try {
-                                this.context.SetRefreshToken(StringHelper.GN(pair[1]));
+                                this.context.SetRefreshToken(StringHelper.UrlDecode(pair[1]));
                             } catch (System.Exception){}
                         }
 
                         if (pair[0].Equals("expires_in")){
                             try {
-                                this.context.SetTokenExpiresIn(StringHelper.ToInt(StringHelper.GN(pair[1]), -1));
+                                this.context.SetTokenExpiresIn(StringHelper.ToInt(StringHelper.UrlDecode(pair[1]), -1));
                             } catch (System.Exception){}
                         }
                     }

@@ -35,9 +35,9 @@ internal class GetRoleDefinitionBindings : ConnectionCommandBase,IParseListener 
       if (StringHelper.GD(itemId)) {
         // Parameters are encoded with EncodePlusSigns before substitution, so a '+' in a list name
         // is not read as a space in the URL.
-        url = StringHelper.Uo("" + connector.GetApiUrl() + "/lists/getbytitle('{0}')/roleassignments/getbyprincipalid({1})/RoleDefinitionBindings",connector.EncodePlusSigns(new string[] { listName, principalId }));
+        url = StringHelper.Format("" + connector.GetApiUrl() + "/lists/getbytitle('{0}')/roleassignments/getbyprincipalid({1})/RoleDefinitionBindings",connector.EncodePlusSigns(new string[] { listName, principalId }));
       } else {
-        url = StringHelper.Uo("" + connector.GetApiUrl() + "/lists/getbytitle('{0}')/items('{1}')/roleassignments/getbyprincipalid({2})/RoleDefinitionBindings",connector.EncodePlusSigns(new string[] { listName, itemId, principalId }));
+        url = StringHelper.Format("" + connector.GetApiUrl() + "/lists/getbytitle('{0}')/items('{1}')/roleassignments/getbyprincipalid({2})/RoleDefinitionBindings",connector.EncodePlusSigns(new string[] { listName, itemId, principalId }));
       }
     }
     connector.ExecuteRequest(args,url,"GET",null);

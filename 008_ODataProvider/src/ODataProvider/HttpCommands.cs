@@ -302,7 +302,7 @@ internal sealed class HttpSchema {
 	}
 	internal static string ComputeGuid(string content)
 	{
-		string guid=StringHelper.bh(StringHelper.bI((new System.Text.ASCIIEncoding()).GetBytes(content)));
+		string guid=StringHelper.ToBase64(StringHelper.bI((new System.Text.ASCIIEncoding()).GetBytes(content)));
 		return guid;
 	}
 	internal static HttpRequest GetConnection(CommandArguments args)

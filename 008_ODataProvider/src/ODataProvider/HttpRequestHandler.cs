@@ -276,7 +276,7 @@ namespace ODataProvider {
             connectionId = req.i();
             connection.xn("LogLevel=" + ToClientLogLevel(req.pe()));
             if (redactedNotice == null)
-              redactedNotice = StringHelper.WE("Request may contain sensitive data and has been redacted.");
+              redactedNotice = StringHelper.ToUtf8Bytes("Request may contain sensitive data and has been redacted.");
 
             hideRequestData = req.MD();
             hideResponseData = req.MS();
@@ -296,11 +296,11 @@ namespace ODataProvider {
 
                 var requestPrefix = new CamlStringBuilder();
                 requestPrefix.vQ(prefix).vQ("[Request: ").vQ(requestId).vQ("] ");
-                requestLog.Content = StringHelper.WE(requestPrefix.ToString());
+                requestLog.Content = StringHelper.ToUtf8Bytes(requestPrefix.ToString());
 
                 var responsePrefix = new CamlStringBuilder();
                 responsePrefix.vQ(prefix).vQ("[Response: ").vQ(requestId).vQ("] ");
-                responseLog.Content = StringHelper.WE(responsePrefix.ToString());
+                responseLog.Content = StringHelper.ToUtf8Bytes(responsePrefix.ToString());
             }
         }
     }
@@ -916,7 +916,7 @@ namespace ODataProvider {
                       foreach (String field in fields) {
                           if (field.ToLower().StartsWith("nextdata=")) {
                               // Set lines to the new location
-                              lineIndex = StringHelper.GR(TextHelper.Substring(field, 9)) - 1;
+                              lineIndex = StringHelper.ToInt(TextHelper.Substring(field, 9)) - 1;
                               jumps++;
                               break;
                           }
@@ -945,9 +945,9 @@ namespace ODataProvider {
                       if (fields[i].IndexOf(",") > 0) {
                           if (fields[i].IndexOf(",") < fields[i].Length)
                           {
-                              requestHeadersStart = StringHelper.GR(
+                              requestHeadersStart = StringHelper.ToInt(
                                   fields[i].Substring(0, (fields[i].IndexOf(","))).Trim());
-                              requestHeadersEnd = StringHelper.GR(
+                              requestHeadersEnd = StringHelper.ToInt(
                                   fields[i].Substring(fields[i].IndexOf(",") + 1).Trim());
                           }
                       }
@@ -958,9 +958,9 @@ namespace ODataProvider {
                       if (fields[i].IndexOf(",") > 0) {
                           if (fields[i].IndexOf(",") < fields[i].Length)
                           {
-                              requestLinesStart = StringHelper.GR(
+                              requestLinesStart = StringHelper.ToInt(
                                   fields[i].Substring(0, (fields[i].IndexOf(","))).Trim());
-                              requestLinesEnd = StringHelper.GR(
+                              requestLinesEnd = StringHelper.ToInt(
                                   fields[i].Substring(fields[i].IndexOf(",") + 1).Trim());
                           }
                       }
@@ -971,9 +971,9 @@ namespace ODataProvider {
                       if (fields[i].IndexOf(",") > 0) {
                           if (fields[i].IndexOf(",") < fields[i].Length)
                           {
-                              responseLinesStart = StringHelper.GR(
+                              responseLinesStart = StringHelper.ToInt(
                                   fields[i].Substring(0, (fields[i].IndexOf(","))).Trim());
-                              responseLinesEnd = StringHelper.GR(
+                              responseLinesEnd = StringHelper.ToInt(
                                   fields[i].Substring(fields[i].IndexOf(",") + 1).Trim());
                           }
                       }
@@ -984,9 +984,9 @@ namespace ODataProvider {
                       if (fields[i].IndexOf(",") > 0) {
                           if (fields[i].IndexOf(",") < fields[i].Length)
                           {
-                              responseHeadersStart = StringHelper.GR(fields[i].Substring(0, (fields[i].IndexOf(",")))
+                              responseHeadersStart = StringHelper.ToInt(fields[i].Substring(0, (fields[i].IndexOf(",")))
                                   .Trim());
-                              responseHeadersEnd = StringHelper.GR(
+                              responseHeadersEnd = StringHelper.ToInt(
                                   fields[i].Substring(fields[i].IndexOf(",") + 1).Trim());
                           }
                       }
@@ -1042,7 +1042,7 @@ namespace ODataProvider {
                   for (int i = 0; i < expectedParams.r(); i++) {
                      if (!StringHelper.GD(expectedParams.K(i))) {
                        // We need to UrlDecode the values for proper comparison.
-                       expectedParams.i(StringHelper.GN((string)expectedParams[i]), i);
+                       expectedParams.i(StringHelper.UrlDecode((string)expectedParams[i]), i);
                      }
                      else {
                        expectedParams.q(i);
@@ -1058,7 +1058,7 @@ namespace ODataProvider {
                   for (int i = 0; i < submittedParams.r(); i++) {
                      if (!StringHelper.GD(submittedParams.K(i))) {
                        // We need to UrlDecode the values for proper comparison.
-                       submittedParams.i(StringHelper.GN((string)submittedParams[i]), i);
+                       submittedParams.i(StringHelper.UrlDecode((string)submittedParams[i]), i);
                      }
                      else {
                        submittedParams.q(i);
@@ -1066,7 +1066,7 @@ namespace ODataProvider {
                   }
                   submittedBase = TextHelper.Substring( submittedBase, 0, submittedBase.IndexOf('?'));
               }
-              if (!StringHelper.GN(submittedBase).Equals(StringHelper.GN(expectedBase ))) {
+              if (!StringHelper.UrlDecode(submittedBase).Equals(StringHelper.UrlDecode(expectedBase ))) {
                   throw new ClientException("The submitted url does not match the expected url.\r\nSubmitted " +
                                      request.eY() + ".\r\nExpected " + expectedUrl + ".\r\nLines: " +
                                      requestLinesStart + "-" + responseLinesStart
@@ -1227,8 +1227,8 @@ namespace ODataProvider {
                  postData = StringHelper.Wq(postBytes);
               }
               if (validateType.ToLower().Equals("url")) {
-                  expected = StringHelper.GN(expected.Trim());
-                  postData = StringHelper.GN(postData.Trim());
+                  expected = StringHelper.UrlDecode(expected.Trim());
+                  postData = StringHelper.UrlDecode(postData.Trim());
                   // URL validation is decoded text comparison, so validateType is switched and the
                   // text branch below does the check.
                   validateType = "text"; // treat it as a text comparison for the rest of this function
@@ -1298,7 +1298,7 @@ namespace ODataProvider {
                     // Submitted data was encoded and PostData is unencoded.
                     // We want to encode that data, and compare it to what was submitted and encoded.
                     if (postBytes != null) {
-                      submitted = StringHelper.bh(postBytes);
+                      submitted = StringHelper.ToBase64(postBytes);
                     }
                     else {
                       submitted = StringHelper.bu(postData.Trim());
@@ -1343,7 +1343,7 @@ namespace ODataProvider {
             responseBytes = StringHelper.bC(responseString);
           }
           else {
-            responseBytes = StringHelper.WE(responseString);
+            responseBytes = StringHelper.ToUtf8Bytes(responseString);
           }
           int start = 0;
           int offset = 0;
@@ -1537,7 +1537,7 @@ namespace ODataProvider {
             // Byte values are base64 encoded and marked with a transfer-encoding header. Strings
             // are written as they are.
             if (value is byte[]) {
-                body.vQ(StringHelper.bh((byte[])value));
+                body.vQ(StringHelper.ToBase64((byte[])value));
             } else {
                 body.vQ((string)value);
             }
@@ -1782,7 +1782,7 @@ namespace ODataProvider {
                 request.Mz().b = receivedHeaders.Trim();
               try {
                 if (request.Mz().a) {
-                   request.Mz().o = StringHelper.bh(connection.R());
+                   request.Mz().o = StringHelper.ToBase64(connection.R());
                 }
                 else {
                   request.Mz().o = StringHelper.UP(connection.R(), charset);
@@ -1861,7 +1861,7 @@ namespace ODataProvider {
                  if (redactLogs) {
                    string redacted = Redact(StringHelper.jP(data, offset, length), true);
                    try {
-                     AppendLog(requestLog, StringHelper.WE(redacted));
+                     AppendLog(requestLog, StringHelper.ToUtf8Bytes(redacted));
                    }
                    catch (CompileException ex) {
                      AppendLog(requestLog, FormatError(ex));
@@ -1993,7 +1993,7 @@ namespace ODataProvider {
             string responseBody = "";
             if (request.Mz().u) {
               try {
-                responseBody = StringHelper.bh(request.Mz().c.h());
+                responseBody = StringHelper.ToBase64(request.Mz().c.h());
               }
               catch (CompileException) {
               }
@@ -2082,13 +2082,13 @@ namespace ODataProvider {
     byte[] FormatError(CompileException error) {
         string message;
         if (!StringHelper.GD(connectionId)) {
-            message = StringHelper.Uo("[Connection: {0}] [Request: {1}] Exception: {2}", connectionId, requestId, StringHelper.GetMessage(error));
+            message = StringHelper.Format("[Connection: {0}] [Request: {1}] Exception: {2}", connectionId, requestId, StringHelper.GetMessage(error));
         } else {
-            message = StringHelper.Uo("[Request: {0}] Exception: {1}", requestId, StringHelper.GetMessage(error));
+            message = StringHelper.Format("[Request: {0}] Exception: {1}", requestId, StringHelper.GetMessage(error));
         }
         byte[] bytes = new byte[0];
         try {
-            bytes = StringHelper.WE(message);
+            bytes = StringHelper.ToUtf8Bytes(message);
         } catch (CompileException) {
         }
         byte[] result = bytes;
@@ -2227,7 +2227,7 @@ namespace ODataProvider {
             try {
                 // Byte values are base64 encoded, and string values are URL-encoded. If encoding
                 // throws, the value is left empty, but "name=" is still written.
-                text.vQ(value is byte[] ? StringHelper.bh((byte[])value) : StringHelper.UrlEncode((string)value));
+                text.vQ(value is byte[] ? StringHelper.ToBase64((byte[])value) : StringHelper.UrlEncode((string)value));
             } catch (ClientException) {}
         }
         string result = text.ToString();

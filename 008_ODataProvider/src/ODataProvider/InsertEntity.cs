@@ -85,9 +85,9 @@ namespace ODataProvider {
                         payload = "<?xml version=\"1.0\" encoding=\"utf-8\" standalone=\"yes\"?>\r\n" + payload;
                     }
 
-                    // The length is taken from the value returned by StringHelper.WE, not from the
+                    // The length is taken from the value returned by StringHelper.ToUtf8Bytes, not from the
                     // string's character count.
-                    body.vQ("Content-Length: " + StringHelper.WE(payload).Length + "\r\n");
+                    body.vQ("Content-Length: " + StringHelper.ToUtf8Bytes(payload).Length + "\r\n");
                     body.vQ("\r\n" + payload + "\r\n\r\n");
                     index++;
                 }

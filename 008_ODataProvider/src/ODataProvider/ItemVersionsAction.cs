@@ -61,7 +61,7 @@ namespace ODataProvider
 
             // Plus signs in the list name and item ID are encoded before they are placed in the
             // URL template.
-            string url = StringHelper.Uo(urlTemplate, connector.EncodePlusSigns(new string[] { listName, itemId }));
+            string url = StringHelper.Format(urlTemplate, connector.EncodePlusSigns(new string[] { listName, itemId }));
 
             // The parser calls ProcessVersions for each version entry, and errors it collected are
             // thrown after the request.

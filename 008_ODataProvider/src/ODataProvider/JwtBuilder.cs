@@ -21,7 +21,7 @@ internal class JwtBuilder {
 		RsaProcessor rsa=new RsaProcessor(null,new object());
 		rsa.SetHashAlgorithm(2);
 		rsa.SetCertificate(new Certificate(storeType,store,storePassword,subject));
-		rsa.SetMemoryInput(StringHelper.WE(data));
+		rsa.SetMemoryInput(StringHelper.ToUtf8Bytes(data));
 		rsa.Execute();
 		signature=rsa.GetOutput();
 		byte[] result=signature;

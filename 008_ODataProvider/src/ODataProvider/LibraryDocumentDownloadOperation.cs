@@ -26,7 +26,7 @@ namespace ODataProvider{
 			string b2 = request.DL("remotefile");
 			string d = ResolveLibraryName(request.DL("library"));
 			string d2 = BuildServerRelativePath(d, b2);
-			remoteUrl = StringHelper.Uo(UrlFormat, new string[]
+			remoteUrl = StringHelper.Format(UrlFormat, new string[]
 			{
 				b,
 				d2
@@ -44,7 +44,7 @@ namespace ODataProvider{
 
 		private string BuildServerRelativePath(string a, string b)
 		{
-			bool flag = !StringHelper.u(b, PathConstants.Separators.Slash, true) && !StringHelper.u(b, "\\", true);
+			bool flag = !StringHelper.StartsWith(b, PathConstants.Separators.Slash, true) && !StringHelper.StartsWith(b, "\\", true);
 			string a2;
 			if (!flag)
 			{
@@ -65,7 +65,7 @@ namespace ODataProvider{
 			else
 			{
 				b = StringHelper.Replace(b, "\\", "/");
-				flag = StringHelper.u(b, "/", false);
+				flag = StringHelper.StartsWith(b, "/", false);
 				if (!flag)
 				{
 					b = "/" + b;

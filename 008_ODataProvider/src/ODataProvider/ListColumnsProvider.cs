@@ -165,20 +165,20 @@ namespace ODataProvider
                     av = al.Equals("user") || al.Equals("lookup") ? p : true;
                     if (av)
                     {
-                        am.AI("hidden", StringHelper.Gh(af));
-                        am.AI("other:frombasetype", StringHelper.Gh(ag));
+                        am.AI("hidden", StringHelper.FormatBool(af));
+                        am.AI("other:frombasetype", StringHelper.FormatBool(ag));
                         am.AI("other:datasourcedatatype", ad.Dk("type"));
                         am.AI("other:displayname", aj);
                         av = d.Equals("DocumentLibrary") && aj.ToLower().Equals("fileref");
                         if (!av)
                         {
-                            am.AI("iskey", StringHelper.Gh(ae));
+                            am.AI("iskey", StringHelper.FormatBool(ae));
                         }
                         else
                         {
                             am.AI("iskey", "true");
                         }
-                        am.AI("isreadonly", StringHelper.Gh(StringHelper.ToBool(ad.Dk("readonly"), false)));
+                        am.AI("isreadonly", StringHelper.FormatBool(StringHelper.ToBool(ad.Dk("readonly"), false)));
                         am.AI("internalcolumnname", ak);
                         am.AI("columnname", aj);
                         am.AI("description", aj + " of type " + ad.Dk("type"));
@@ -259,7 +259,7 @@ namespace ODataProvider
                         {
                             am.AI("columnsize", "10000");
                         }
-                        am.AI("IsNullable", StringHelper.Gh(!ae));
+                        am.AI("IsNullable", StringHelper.FormatBool(!ae));
                         e.Add(am);
                         av = i.e(aj) == null;
                         if (!av)
@@ -279,18 +279,18 @@ namespace ODataProvider
                     {
                         am = Context.CreateItem();
                         aj += "_ID";
-                        am.AI("hidden", StringHelper.Gh(af));
-                        am.AI("other:frombasetype", StringHelper.Gh(ag));
+                        am.AI("hidden", StringHelper.FormatBool(af));
+                        am.AI("other:frombasetype", StringHelper.FormatBool(ag));
                         am.AI("other:datasourcedatatype", ad.Dk("type") + "_id");
                         am.AI("other:displayname", aj);
                         am.AI("Filterable", ad.Dk("filterable"));
-                        am.AI("iskey", StringHelper.Gh(ae));
-                        am.AI("isreadonly", StringHelper.Gh(StringHelper.ToBool(ad.Dk("readonly"), false)));
+                        am.AI("iskey", StringHelper.FormatBool(ae));
+                        am.AI("isreadonly", StringHelper.FormatBool(StringHelper.ToBool(ad.Dk("readonly"), false)));
                         am.AI("internalcolumnname", ak);
                         am.AI("columnname", aj);
                         am.AI("description", "The id value of " + ak + ".");
                         am.AI("DataTypeName", "int");
-                        am.AI("IsNullable", StringHelper.Gh(!ae));
+                        am.AI("IsNullable", StringHelper.FormatBool(!ae));
                         e.Add(am);
                         av = i.e(aj) == null;
                         if (!av)

@@ -174,7 +174,7 @@ internal class ListFieldsActivity : ConnectionCommandBase, IParseListener {
 			}
 			// The list name is passed through EncodePlusSigns before it is placed inside
 			// getbytitle('{0}').
-			string url = StringHelper.Uo(connector.GetApiUrl() + "/lists/getbytitle('{0}')/Fields", connector.EncodePlusSigns(new string[] {
+			string url = StringHelper.Format(connector.GetApiUrl() + "/lists/getbytitle('{0}')/Fields", connector.EncodePlusSigns(new string[] {
 				listName
 			}));
 			connector.ExecuteRequest(args, url, "GET", null);
@@ -321,11 +321,11 @@ internal class ListPermissionsActivity : ConnectionCommandBase, IParseListener {
 			// targets the item's roleassignments. Both list name and item id pass through
 			// EncodePlusSigns.
 			if (!ok) {
-				url = StringHelper.Uo(connector.GetApiUrl() + "/lists/getbytitle('{0}')/roleassignments", connector.EncodePlusSigns(new string[] {
+				url = StringHelper.Format(connector.GetApiUrl() + "/lists/getbytitle('{0}')/roleassignments", connector.EncodePlusSigns(new string[] {
 					listName
 				}));
 			} else {
-				url = StringHelper.Uo(connector.GetApiUrl() + "/lists/getbytitle('{0}')/items('{1}')/roleassignments", connector.EncodePlusSigns(new string[] {
+				url = StringHelper.Format(connector.GetApiUrl() + "/lists/getbytitle('{0}')/items('{1}')/roleassignments", connector.EncodePlusSigns(new string[] {
 					listName, 
 					itemId
 				}));

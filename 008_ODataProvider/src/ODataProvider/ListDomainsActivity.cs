@@ -22,7 +22,7 @@ while(index<args.DE("name")){
 if(args.DE("name")>index)batch.c(index,args.LQ("name",index));
 if(args.DE("description")>index)batch.h(index,args.LQ("description",index));
 // Permissions arrive as text and are parsed to a number before they are queued.
-if(args.DE("permissions")>index)batch.P(index,StringHelper.GR(args.LQ("permissions",index)));
+if(args.DE("permissions")>index)batch.P(index,StringHelper.ToInt(args.LQ("permissions",index)));
 index++;
 }
 // The queued entries go out together in this call.

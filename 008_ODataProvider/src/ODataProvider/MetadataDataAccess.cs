@@ -175,8 +175,8 @@ namespace ODataProvider {
 			tableNameFilter = this.ResolveCriteriaValue(select, "TableName", queryParams, true);
 			columnNameFilter = this.ResolveCriteriaValue(select, "ColumnName", queryParams, true);
 			TextBuilder stringBuilder = new TextBuilder();
-			// With no raw filter the plain criteria value is used. Otherwise, when eU reports true
-			// the name passed to the listing stays null, and when it reports false the text eU
+			// With no raw filter the plain criteria value is used. Otherwise, when IsLikePattern reports true
+			// the name passed to the listing stays null, and when it reports false the text IsLikePattern
 			// wrote to the builder is used instead.
 			if (schemaNameFilter == null)
 			{
@@ -184,10 +184,10 @@ namespace ODataProvider {
 			}
 			else
 			{
-				// The same TextBuilder is passed to eU for the schema, table, column and procedure
+				// The same TextBuilder is passed to IsLikePattern for the schema, table, column and procedure
 				// names. This relies on each call leaving only its own result in the builder
 				// before ToString is read.
-				schemaName = (StringHelper.eU(schemaNameFilter, stringBuilder) ? null : stringBuilder.ToString());
+				schemaName = (StringHelper.IsLikePattern(schemaNameFilter, stringBuilder) ? null : stringBuilder.ToString());
 			}
 
 			if (tableNameFilter == null)
@@ -196,7 +196,7 @@ namespace ODataProvider {
 			}
 			else
 			{
-				tableName = (StringHelper.eU(tableNameFilter, stringBuilder) ? null : stringBuilder.ToString());
+				tableName = (StringHelper.IsLikePattern(tableNameFilter, stringBuilder) ? null : stringBuilder.ToString());
 			}
 
 			if (columnNameFilter == null)
@@ -204,7 +204,7 @@ namespace ODataProvider {
 				columnName = this.GetCriteriaValue(select, "ColumnName", queryParams);
 			}
 			else {
-				columnName = (StringHelper.eU(columnNameFilter, stringBuilder) ? null : stringBuilder.ToString());
+				columnName = (StringHelper.IsLikePattern(columnNameFilter, stringBuilder) ? null : stringBuilder.ToString());
 			}
 			object obj = (select.GetCriteria() == null) ? null : select.GetCriteria().Evaluate();
 			ValueList<BuilderState> rows = null;
@@ -268,7 +268,7 @@ namespace ODataProvider {
 				// The raw procedure name is kept in a field so that GetProcedureRows and
 				// GetProcedureParameterRows can apply it to their listings afterwards.
 				procedureNameFilter = procedureName;
-				procedureName = StringHelper.eU(procedureNameFilter, stringBuilder) ? null : stringBuilder.ToString();
+				procedureName = StringHelper.IsLikePattern(procedureNameFilter, stringBuilder) ? null : stringBuilder.ToString();
 				rows = GetProcedureRows(catalogName, schemaName, procedureName, pType);
 			}
 			
@@ -279,7 +279,7 @@ namespace ODataProvider {
 				string procedureName = this.GetCriteriaValue(select, "ProcedureName", queryParams);
 				string parameterName = this.GetCriteriaValue(select, "ColumnName", queryParams);
 				procedureNameFilter = procedureName;
-				procedureName = StringHelper.eU(procedureNameFilter, stringBuilder) ? null : stringBuilder.ToString();
+				procedureName = StringHelper.IsLikePattern(procedureNameFilter, stringBuilder) ? null : stringBuilder.ToString();
 				rows = this.GetProcedureParameterRows(catalogName, schemaName, procedureName, parameterName);
 			}
 			else if (StringHelper.EqualsIgnoreCase("sys_keycolumns", select.GetTableName()))
@@ -495,13 +495,13 @@ namespace ODataProvider {
 			{
 				throw new CompileException("", StringHelper.GetMessage(exception), exception);
 			}
-			// The raw filter is applied again only when eU returns true for it with no builder,
+			// The raw filter is applied again only when IsLikePattern returns true for it with no builder,
 			// that is, in the cases where a null name was passed to the listing call.
-			if (StringHelper.eU(schemaNameFilter, null) && schemaNameFilter != null)
+			if (StringHelper.IsLikePattern(schemaNameFilter, null) && schemaNameFilter != null)
 			{
 				tables.s(5, schemaNameFilter, "SchemaName");
 			}
-			if (StringHelper.eU(tableNameFilter, null) && tableNameFilter != null)
+			if (StringHelper.IsLikePattern(tableNameFilter, null) && tableNameFilter != null)
 			{
 				tables.s(5, tableNameFilter, "TableName");
 			}
@@ -679,11 +679,11 @@ namespace ODataProvider {
 		{
 			IndexCollection indexes = null;
 			indexes = connection.ListIndexes(catalogPattern, schemaPattern, tablePattern);
-			if (StringHelper.eU(schemaNameFilter, null) && schemaNameFilter != null)
+			if (StringHelper.IsLikePattern(schemaNameFilter, null) && schemaNameFilter != null)
 			{
 				indexes.s(5, schemaNameFilter, "SchemaName");
 			}
-			if (StringHelper.eU(tableNameFilter, null) && tableNameFilter != null)
+			if (StringHelper.IsLikePattern(tableNameFilter, null) && tableNameFilter != null)
 			{
 				indexes.s(5, tableNameFilter, "TableName");
 			}
@@ -710,11 +710,11 @@ namespace ODataProvider {
 		private ValueList<BuilderState> GetViewRows(string catalogPattern, string schemaPattern, string tablePattern, ValueList<ColumnOverride> customizedViewColumns)
 		{
 			TableInfoList views = connection.ListViews(catalogPattern, schemaPattern, tablePattern);
-			if (StringHelper.eU(schemaNameFilter, null) && schemaNameFilter != null)
+			if (StringHelper.IsLikePattern(schemaNameFilter, null) && schemaNameFilter != null)
 			{
 				views.s(5, schemaNameFilter, "SchemaName");
 			}
-			if (StringHelper.eU(tableNameFilter, null) && tableNameFilter != null)
+			if (StringHelper.IsLikePattern(tableNameFilter, null) && tableNameFilter != null)
 			{
 				views.s(5, tableNameFilter, "TableName");
 			}
@@ -756,11 +756,11 @@ namespace ODataProvider {
 		private ValueList<BuilderState> GetTablesViewsRows(string catalogPattern, string schemaPattern, string tablePattern)
 		{
 			TableInfoList tablesAndViews = connection.ListTablesAndViews(catalogPattern, schemaPattern, tablePattern, false);
-			if (StringHelper.eU(schemaNameFilter, null) && schemaNameFilter != null)
+			if (StringHelper.IsLikePattern(schemaNameFilter, null) && schemaNameFilter != null)
 			{
 				tablesAndViews.s(5, schemaNameFilter, "SchemaName");
 			}
-			if (StringHelper.eU(tableNameFilter, null) && tableNameFilter != null)
+			if (StringHelper.IsLikePattern(tableNameFilter, null) && tableNameFilter != null)
 			{
 				tablesAndViews.s(5, tableNameFilter, "TableName");
 			}
@@ -889,15 +889,15 @@ namespace ODataProvider {
 					connection.WriteLog(StringHelper.GetMessage(ex2), 1);
 				}
 			}
-			if (StringHelper.eU(schemaNameFilter, null) && schemaNameFilter != null)
+			if (StringHelper.IsLikePattern(schemaNameFilter, null) && schemaNameFilter != null)
 			{
 				columns.s(5, schemaNameFilter, "SchemaName");
 			}
-			if (StringHelper.eU(tableNameFilter, null) && tableNameFilter != null)
+			if (StringHelper.IsLikePattern(tableNameFilter, null) && tableNameFilter != null)
 			{
 				columns.s(5, tableNameFilter, "TableName");
 			}
-			if (StringHelper.eU(columnNameFilter, null) && columnNameFilter != null)
+			if (StringHelper.IsLikePattern(columnNameFilter, null) && columnNameFilter != null)
 			{
 				columns.s(5, columnNameFilter, "ColumnName");
 			}
@@ -1079,11 +1079,11 @@ namespace ODataProvider {
 		private ValueList<BuilderState> GetProcedureRows(string catalogPattern, string schemaPattern, string procedurePattern, string pType)
 		{
 			StoredProcedureList procedures = connection.ListProceduresSorted(catalogPattern, schemaPattern, procedurePattern, false);
-			if (StringHelper.eU(schemaNameFilter, null) && schemaNameFilter != null)
+			if (StringHelper.IsLikePattern(schemaNameFilter, null) && schemaNameFilter != null)
 			{
 				procedures.s(5, schemaNameFilter, "SchemaName");
 			}
-			if (StringHelper.eU(procedureNameFilter, null) && procedureNameFilter != null)
+			if (StringHelper.IsLikePattern(procedureNameFilter, null) && procedureNameFilter != null)
 			{
 				procedures.s(5, procedureNameFilter, "ProcedureName");
 			}
@@ -1109,15 +1109,15 @@ namespace ODataProvider {
 		private ValueList<BuilderState> GetProcedureParameterRows(string catalogPattern, string schemaPattern, string procedurePattern, string columnPattern)
 		{
 			StoredProcedureParameterList spColumns = connection.ListProcedureParametersRaw(catalogPattern, schemaPattern, procedurePattern);
-			if (StringHelper.eU(schemaNameFilter, null) && schemaNameFilter != null)
+			if (StringHelper.IsLikePattern(schemaNameFilter, null) && schemaNameFilter != null)
 			{
 				spColumns.s(5, schemaNameFilter, "SchemaName");
 			}
-			if (StringHelper.eU(procedureNameFilter, null) && procedureNameFilter != null)
+			if (StringHelper.IsLikePattern(procedureNameFilter, null) && procedureNameFilter != null)
 			{
 				spColumns.s(5, procedureNameFilter, "ProcedureName");
 			}
-			if (StringHelper.eU(columnNameFilter, null) && columnNameFilter != null)
+			if (StringHelper.IsLikePattern(columnNameFilter, null) && columnNameFilter != null)
 			{
 				spColumns.s(5, columnNameFilter, "ColumnName");
 			}

@@ -60,7 +60,7 @@ namespace ODataProvider
             }
 
             // The realm goes into the token endpoint path.
-            oauth.SetAccessTokenUrl(StringHelper.Uo(AuthorizeUrlTemplate, new string[] { realm }));
+            oauth.SetAccessTokenUrl(StringHelper.Format(AuthorizeUrlTemplate, new string[] { realm }));
 
             var parameters = new NameValueStore();
             // The client ID and resource are qualified with the realm; the resource is made of the

@@ -258,7 +258,7 @@ namespace ODataProvider{
 					String template = "<attrs xmlns=\"http://www.sap.com/rws/bip\">  <attr name=\"userName\" type=\"string\">{0}</attr>  <attr name=\"password\" type=\"string\">{1}</attr>  <attr name=\"auth\" type=\"string\">{2}</attr></attrs>";
 					String[] values = { connection.GetConnectionProperty("User"), connection.GetConnectionProperty("Password"), authType};
 
-					String postData = StringHelper.Uo(template, values);
+					String postData = StringHelper.Format(template, values);
 
 					state.AI("postdata", postData);
 					results = args.Ln(new HttpPostCommand(), state);

@@ -714,7 +714,7 @@ internal class OAuthClient
         string secret = TokenSecret();
         // '+' in the token secret is escaped before decoding so that it stays a literal plus and
         // does not turn into a space.
-        string encodedSecret = StringHelper.sd(StringHelper.GN(secret.Replace("+", "%2B")), true);
+        string encodedSecret = StringHelper.sd(StringHelper.UrlDecode(secret.Replace("+", "%2B")), true);
         bool skip = !(signatureMethod == 2);
         if (!skip)
         {
@@ -725,14 +725,14 @@ internal class OAuthClient
         {
             // For HMAC the base string must be built while the parameter list has no
             // oauth_signature yet; adding the signature first would put it into its own base.
-            byte[] baseBytes = StringHelper.WE(this.BuildSignatureBase(method, url));
+            byte[] baseBytes = StringHelper.ToUtf8Bytes(this.BuildSignatureBase(method, url));
             skip = !(signatureMethod == 0);
             if (!skip)
             {
-                byte[] key = StringHelper.WE(ClientSecret() + "&" + encodedSecret);
+                byte[] key = StringHelper.ToUtf8Bytes(ClientSecret() + "&" + encodedSecret);
                 try
                 {
-                    AddParameter("oauth_signature", StringHelper.bh(HmacSigner.ComputeHmac(System.Security.Cryptography.HashAlgorithm.Create("SHA1"), HmacSigner.NormalizeKey(System.Security.Cryptography.HashAlgorithm.Create("SHA1"), key), baseBytes)));
+                    AddParameter("oauth_signature", StringHelper.ToBase64(HmacSigner.ComputeHmac(System.Security.Cryptography.HashAlgorithm.Create("SHA1"), HmacSigner.NormalizeKey(System.Security.Cryptography.HashAlgorithm.Create("SHA1"), key), baseBytes)));
                 }
                 catch (System.Exception )
                 {
@@ -744,10 +744,10 @@ internal class OAuthClient
                 skip = !(signatureMethod == 3);
                 if (!skip)
                 {
-                    byte[] key = StringHelper.WE(ClientSecret() + "&" + encodedSecret);
+                    byte[] key = StringHelper.ToUtf8Bytes(ClientSecret() + "&" + encodedSecret);
                     try
                     {
-                        AddParameter("oauth_signature", StringHelper.bh(HmacSigner.ComputeHmac(System.Security.Cryptography.HashAlgorithm.Create("SHA-256"), HmacSigner.NormalizeKey(System.Security.Cryptography.HashAlgorithm.Create("SHA-256"), key), baseBytes)));
+                        AddParameter("oauth_signature", StringHelper.ToBase64(HmacSigner.ComputeHmac(System.Security.Cryptography.HashAlgorithm.Create("SHA-256"), HmacSigner.NormalizeKey(System.Security.Cryptography.HashAlgorithm.Create("SHA-256"), key), baseBytes)));
                     }
                     catch (System.Exception )
                     {
@@ -779,7 +779,7 @@ internal class OAuthClient
 
                         try
                         {
-                            AddParameter("oauth_signature", StringHelper.bh(signature));
+                            AddParameter("oauth_signature", StringHelper.ToBase64(signature));
                         }
                         catch (System.Exception )
                         {
@@ -941,7 +941,7 @@ internal class OAuthClient
             }
             else
             {
-                response = StringHelper.GN(response);
+                response = StringHelper.UrlDecode(response);
                 EventQueue fields = new EventQueue();
                 SplitInto(response, "&", fields);
                 EventQueue pair = new EventQueue();

@@ -161,11 +161,11 @@ namespace ODataProvider
 			if (!omitProps)
 			{
 				if ((odataVersion >= 4) && !StringHelper.GD(resourceType))
-					v = slash + "  \"@odata.type\": " + StringHelper.bx("#" + resourceNamespace + "." + resourceType);
+					v = slash + "  \"@odata.type\": " + StringHelper.QuoteJson("#" + resourceNamespace + "." + resourceType);
 				else
 				{
 					if ((odataVersion >= 3) && !StringHelper.GD(resourceType))
-						v = slash + "  \"odata.type\": " + StringHelper.bx(resourceNamespace + "." + resourceType);
+						v = slash + "  \"odata.type\": " + StringHelper.QuoteJson(resourceNamespace + "." + resourceType);
 				}
 			}
 
@@ -173,7 +173,7 @@ namespace ODataProvider
 
 			if (!StringHelper.GD(entry))
 			{
-				props.vQ((props.X() > 0 ? "," : "") + "\r\n" + slash + "  \"@odata.id\": " + StringHelper.bx(entry));
+				props.vQ((props.X() > 0 ? "," : "") + "\r\n" + slash + "  \"@odata.id\": " + StringHelper.QuoteJson(entry));
 			}
 
 			KeyEnumerator itr = properties.b();
@@ -198,7 +198,7 @@ namespace ODataProvider
 			CamlStringBuilder ret = new CamlStringBuilder();
 			if (odataProperty.NavigationTargets != null && odataProperty.NavigationTargets.q() > 0)
 			{
-				ret.vQ(spaces + StringHelper.bx(odataProperty.InternalColumnName) + ": {\r\n");
+				ret.vQ(spaces + StringHelper.QuoteJson(odataProperty.InternalColumnName) + ": {\r\n");
 
 				KeyEnumerator itr = odataProperty.NavigationTargets.b();
 				for (int i = 0; itr.Dn(); i++)
@@ -213,7 +213,7 @@ namespace ODataProvider
 			}
 			else if ((odataProperty.IsCollection == true) || odataProperty.InternalDataType.StartsWith("#Collection("))
 			{
-				ret.vQ(spaces + StringHelper.bx(odataProperty.InternalColumnName) + ": ");
+				ret.vQ(spaces + StringHelper.QuoteJson(odataProperty.InternalColumnName) + ": ");
 				ret.vQ(odataProperty.Caption);
 			}
 			else
@@ -235,7 +235,7 @@ namespace ODataProvider
 			CamlStringBuilder ret = new CamlStringBuilder();
 
 			if (odataProperty.Caption == null || odataProperty.Caption.Equals(""))
-				ret.vQ(spaces + StringHelper.bx(odataProperty.InternalColumnName) + ": null");
+				ret.vQ(spaces + StringHelper.QuoteJson(odataProperty.InternalColumnName) + ": null");
 			else if ((odataProperty.InternalDataType.StartsWith("Collection(") || odataProperty.InternalDataType.StartsWith("#Collection(")))
 			{
 				string elementType = odataProperty.InternalDataType;
@@ -252,7 +252,7 @@ namespace ODataProvider
 					tmpCombined.vQ((tmpCombined.X() > 0 ? "," : "") + FormatLiteralValue(odataArrayProperty, spaces, dateFormat, dateTimeFormat, dateTimeOffsetFormat, false, customDateTimeFormat, odataVersion));
 				}
 
-				ret.vQ(indent ? (spaces + StringHelper.bx(odataProperty.InternalColumnName) + ": ") : "");
+				ret.vQ(indent ? (spaces + StringHelper.QuoteJson(odataProperty.InternalColumnName) + ": ") : "");
 				ret.vQ(tmpCombined.X() == 0 ? "null" : "[" + tmpCombined.ToString() + "]");
 			}
 			else if (!((StringHelper.GD(odataProperty.Caption) || odataProperty.InternalDataType.StartsWith("Edm.")) && (
@@ -275,12 +275,12 @@ namespace ODataProvider
 				if (!isnotstringmember && StringHelper.GD(odataProperty.Caption))
 					odataProperty.Caption = "null";
 
-				ret.vQ((indent ? (spaces + StringHelper.bx(odataProperty.InternalColumnName) + ": ") : "") + StringHelper.sx(odataProperty.Caption, isnotstringmember));
+				ret.vQ((indent ? (spaces + StringHelper.QuoteJson(odataProperty.InternalColumnName) + ": ") : "") + StringHelper.sx(odataProperty.Caption, isnotstringmember));
 			}
 			else if (odataProperty.InternalDataType.Equals("Edm.Boolean"))
-				ret.vQ((indent ? (spaces + StringHelper.bx(odataProperty.InternalColumnName) + ": ") : "") + StringHelper.sx(odataProperty.Caption.ToLower(), true));
+				ret.vQ((indent ? (spaces + StringHelper.QuoteJson(odataProperty.InternalColumnName) + ": ") : "") + StringHelper.sx(odataProperty.Caption.ToLower(), true));
 			else if (odataProperty.InternalDataType.Equals("Edm.Date") || odataProperty.InternalDataType.Equals("Edm.DateTime") || odataProperty.InternalDataType.Equals("Edm.DateTimeOffset") || odataProperty.InternalDataType.Equals("Edm.Time") || odataProperty.InternalDataType.Equals("Edm.TimeOfDay"))
-				ret.vQ((indent ? (spaces + StringHelper.bx(odataProperty.InternalColumnName) + ": ") : "") + StringHelper.bx(FormatDateValue(odataProperty.Caption, odataProperty.InternalDataType, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateTimeFormat)));
+				ret.vQ((indent ? (spaces + StringHelper.QuoteJson(odataProperty.InternalColumnName) + ": ") : "") + StringHelper.QuoteJson(FormatDateValue(odataProperty.Caption, odataProperty.InternalDataType, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateTimeFormat)));
 			else
 				throw LocalizedMessages.CreateError("ADO Core", "The type {0} is not a recognized type. Available types are listed on http://docs.oasis-open.org/odata/odata/v4.0/errata02/os/complete/part3-csdl/odata-v4.0-errata02-os-part3-csdl-complete.html#_Toc406397943", new object[] { odataProperty.InternalDataType });
 
@@ -501,7 +501,7 @@ namespace ODataProvider
 				}
 			}
 
-			value = StringHelper.GN(value);
+			value = StringHelper.UrlDecode(value);
 
 			return value;
 		}

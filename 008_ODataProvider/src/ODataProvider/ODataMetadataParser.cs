@@ -582,7 +582,7 @@ namespace ODataProvider
 						string srid=Reader.ParseValue("SRID");
 						if(!StringHelper.GD(maxLength))
 						{
-							parameter.Precision=StringHelper.GR(maxLength);
+							parameter.Precision=StringHelper.ToInt(maxLength);
 						}
 						if(!StringHelper.GD(nullable))
 						{
@@ -590,15 +590,15 @@ namespace ODataProvider
 						}
 						if(!StringHelper.GD(precision)&&StringHelper.WO(precision))
 						{
-							parameter.Scale=StringHelper.GR(precision);
+							parameter.Scale=StringHelper.ToInt(precision);
 						}
 						if(!StringHelper.GD(scale)&&StringHelper.WO(scale))
 						{
-							parameter.MaxLength=StringHelper.GR(scale);
+							parameter.MaxLength=StringHelper.ToInt(scale);
 						}
 						if(!StringHelper.GD(srid))
 						{
-							parameter.Position=StringHelper.GR(srid);
+							parameter.Position=StringHelper.ToInt(srid);
 						}
 						parameter.Text=Reader.ParseValue("Mode");
 						parameter.Name=Reader.ParseValue("Name");

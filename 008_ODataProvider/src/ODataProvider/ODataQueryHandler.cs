@@ -228,7 +228,7 @@ namespace ODataProvider {
         // Tokens of the form "page|link" carry the page number before the first bar; chained and
         // offset tokens keep their bars, so they are not split.
         if ( !nextToken.StartsWith( "rabbithole=" ) && !nextToken.StartsWith( "cdataoffset=" ) && nextToken.IndexOf( "|" ) > -1 ) {
-          pageNumber = StringHelper.GR( TextHelper.Substring( nextToken, 0, nextToken.IndexOf( "|" ) ) );
+          pageNumber = StringHelper.ToInt( TextHelper.Substring( nextToken, 0, nextToken.IndexOf( "|" ) ) );
           nextToken = TextHelper.Substring( nextToken, nextToken.IndexOf( "|" ) + 1 );
         }
 

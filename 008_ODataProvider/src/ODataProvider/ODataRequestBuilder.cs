@@ -447,7 +447,7 @@ namespace ODataProvider {
 							}
 							string enumPrefix = this.GetEnumTypePrefix(dataType, columns.e(index));
 							string keyValue = ODataFormatter.ParseLiteral(dataType, keyParts[0], this.GetODataVersionNumber(), enumPrefix);
-							args.LD(StringHelper.Gz(columns.i(index)), keyValue);
+							args.LD(StringHelper.DecodeXmlName(columns.i(index)), keyValue);
 							break;
 						}
 					}
@@ -486,7 +486,7 @@ namespace ODataProvider {
 								string dataType = column.GetExtraInfo("other:internaldatatype");
 								string enumPrefix = this.GetEnumTypePrefix(dataType, column);
 								keyValue = ODataFormatter.ParseLiteral(dataType, keyValue, this.GetODataVersionNumber(), enumPrefix);
-								args.LD(StringHelper.Gz(column.GetColumnName()), keyValue);
+								args.LD(StringHelper.DecodeXmlName(column.GetColumnName()), keyValue);
 							}
 						}
 					}
@@ -1473,7 +1473,7 @@ namespace ODataProvider {
 				flag = !(value.GetOriginalValue() is SourceStream);
 				if ( !flag )
 				{
-					text = StringHelper.bh(((SourceStream)value.GetOriginalValue()).a());
+					text = StringHelper.ToBase64(((SourceStream)value.GetOriginalValue()).a());
 				}
 				else
 				{

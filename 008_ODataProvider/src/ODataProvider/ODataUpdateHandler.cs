@@ -139,7 +139,7 @@ namespace ODataProvider {
           if (!condition) {
             payload = "<?xml version=\"1.0\" encoding=\"utf-8\" standalone=\"yes\"?>\r\n" + payload;
           }
-          batch.vQ("Content-Length: " + StringHelper.WE(payload).Length + "\r\n");
+          batch.vQ("Content-Length: " + StringHelper.ToUtf8Bytes(payload).Length + "\r\n");
           batch.vQ("\r\n" + payload + "\r\n\r\n");
         }
       }

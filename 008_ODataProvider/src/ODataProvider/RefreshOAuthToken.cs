@@ -25,7 +25,7 @@ internal class RefreshOAuthToken : ConnectionCommandBase,IRequestEvents {
       if (StringHelper.GD(realm)) {
         throw new CompileException("SharePoint Exception","Retrieving SharePoint realm failed.");
       }
-      auth.SetAccessTokenUrl(StringHelper.Uo(OAuthAuthorizeAction.AuthorizeUrlTemplate,new string[] { realm }));
+      auth.SetAccessTokenUrl(StringHelper.Format(OAuthAuthorizeAction.AuthorizeUrlTemplate,new string[] { realm }));
     {
       parameters = new NameValueStore();
       // Both client_id and resource carry the "@realm" suffix, e.g. client "abc@r1" and resource

@@ -208,7 +208,7 @@ namespace ODataProvider
 			}
 			else
 			{
-				value = StringHelper.sL(value, true);
+				value = StringHelper.DecodeXmlReferences(value, true);
 			}
 			switch (state)
 			{
@@ -360,7 +360,7 @@ namespace ODataProvider
 					// Only the first parse failure is kept, so later errors cannot hide the cause.
 					if (StringHelper.GD(parser.errorMessage))
 					{
-						parser.errorMessage = StringHelper.Uo("The XML could not be parsed: {0}", new string[] { StringHelper.GetMessage(ex) });
+						parser.errorMessage = StringHelper.Format("The XML could not be parsed: {0}", new string[] { StringHelper.GetMessage(ex) });
 					}
 				}
 				// The text buffer is cleared after every element end, so text never carries over
@@ -393,7 +393,7 @@ namespace ODataProvider
 				{
 					if (StringHelper.GD(parser.errorMessage))
 					{
-						parser.errorMessage = StringHelper.Uo("The XML could not be parsed: {0}", new string[] { StringHelper.GetMessage(ex) });
+						parser.errorMessage = StringHelper.Format("The XML could not be parsed: {0}", new string[] { StringHelper.GetMessage(ex) });
 					}
 				}
 			}

@@ -305,7 +305,7 @@ namespace ODataProvider
 				string itemKey = (string)itor.DS();
 				// Column results are concatenated in dictionary enumeration order, so no table
 				// order is guaranteed.
-				if (StringHelper.u(itemKey, prefix, false))
+				if (StringHelper.StartsWith(itemKey, prefix, false))
 				{
 					if (retValList == null)
 						retValList = new ValueList<ColumnInfo>();

@@ -13,8 +13,8 @@ namespace ODataProvider
 
 			url += "Login";
 
-			string[] loginValues = new string[] { StringHelper.bx(sm.DL("companydb") ?? ""), StringHelper.bx(sm.DL("user") ?? ""), StringHelper.bx(sm.DL("password") ?? "") };
-			this.SendRequest(sm, "{" + StringHelper.Uo("\"CompanyDB\": {0}, \"UserName\": {1}, \"Password\": {2}", loginValues) + "}", "POST", url, null, false, true);
+			string[] loginValues = new string[] { StringHelper.QuoteJson(sm.DL("companydb") ?? ""), StringHelper.QuoteJson(sm.DL("user") ?? ""), StringHelper.QuoteJson(sm.DL("password") ?? "") };
+			this.SendRequest(sm, "{" + StringHelper.Format("\"CompanyDB\": {0}, \"UserName\": {1}, \"Password\": {2}", loginValues) + "}", "POST", url, null, false, true);
 
 
 			CamlStringBuilder cookies = new CamlStringBuilder();

@@ -1303,7 +1303,7 @@ namespace ODataProvider
 				{
 					builder.vQ(";");
 				}
-				builder.vQ(StringHelper.Uo("{0}={1}", name, value));
+				builder.vQ(StringHelper.Format("{0}={1}", name, value));
 			}
 
 			return builder.ToString();
@@ -1496,28 +1496,28 @@ namespace ODataProvider
 			{
 				if (statement is SqlInsertStatement)
 				{
-					if (StringHelper.sc(keywords, "BULK_INSERT"))
+					if (StringHelper.ContainsIgnoreCase(keywords, "BULK_INSERT"))
 					{
 						useBulk = true;
 					}
 				}
 				else if (statement is SqlUpdateStatement)
 				{
-					if (StringHelper.sc(keywords, "BULK_UPDATE"))
+					if (StringHelper.ContainsIgnoreCase(keywords, "BULK_UPDATE"))
 					{
 						useBulk = true;
 					}
 				}
 				else if (statement is SqlDeleteStatement)
 				{
-					if (StringHelper.sc(keywords, "BULK_DELETE"))
+					if (StringHelper.ContainsIgnoreCase(keywords, "BULK_DELETE"))
 					{
 						useBulk = true;
 					}
 				}
 				else if (statement is SqlUpsertStatement)
 				{
-					if (StringHelper.sc(keywords, "BULK_UPSERT"))
+					if (StringHelper.ContainsIgnoreCase(keywords, "BULK_UPSERT"))
 					{
 						useBulk = true;
 					}
@@ -1738,7 +1738,7 @@ namespace ODataProvider
 			{
 				try
 				{
-					StringHelper.u(defaultLocation);
+					StringHelper.CreateDirectory(defaultLocation);
 				}
 				catch (Exception)
 				{
@@ -1760,7 +1760,7 @@ namespace ODataProvider
 				{
 					if (isDefaultLocation)
 					{
-						StringHelper.u(folder);
+						StringHelper.CreateDirectory(folder);
 					}
 					else if (usesSchemaFolder)
 					{

@@ -2101,7 +2101,7 @@ namespace ODataProvider
         check = !itemUrl.ToLower().StartsWith("http://") && !itemUrl.ToLower().StartsWith("https://");
         if (!check)
         {
-          path = ODataProvider.StringHelper.GN(itemUrl);
+          path = ODataProvider.StringHelper.UrlDecode(itemUrl);
           upperPath = path.ToUpper();
           location = new DocumentLocation();
           location.a = ODataProvider.TextHelper.Substring(path, upperPath.IndexOf(listName.ToUpper()) + listName.Length + 1);

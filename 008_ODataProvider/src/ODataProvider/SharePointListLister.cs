@@ -25,7 +25,7 @@ namespace ODataProvider {
           string entity = list.Dk("content_properties_ListItemEntityTypeFullName");
           // Removes the "SP.Data." prefix from the item entity type name, so
           // "SP.Data.TasksListItem" becomes "TasksListItem".
-          if (StringHelper.u(entity, "SP.Data.", true)) {
+          if (StringHelper.StartsWith(entity, "SP.Data.", true)) {
             entity = StringHelper.Replace(entity, "SP.Data.", "");
           }
           string href = ServiceUrl + "_api/" + list.Dk("link@href") + "/Items";

@@ -211,7 +211,7 @@ namespace ODataProvider
 			bool createIdColumns = StringHelper.ToBool(Connection.GetConnectionProperty("createidcolumns"), true);
 			if (!StringHelper.GD(Connection.GetConnectionProperty("pagesize")))
 			{
-				pageSize = StringHelper.GR(Connection.GetConnectionProperty("pagesize"));
+				pageSize = StringHelper.ToInt(Connection.GetConnectionProperty("pagesize"));
 			}
 			ColumnIndexMap index = new ColumnIndexMap();
 			int ordinal=0;

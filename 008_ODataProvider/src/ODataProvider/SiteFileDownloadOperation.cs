@@ -22,7 +22,7 @@ namespace ODataProvider{
 
 			fileName = request.DL("file");
 			string b = TrimTrailingSlash(request.DL("url"));
-			this.remoteUrl = StringHelper.Uo(UrlFormat, new string[]
+			this.remoteUrl = StringHelper.Format(UrlFormat, new string[]
 			{
 				b,
 				StringHelper.Gm(this.GetSitePath(b) + this.GetRelativePath(request.DL("remotefile"), b))
@@ -58,7 +58,7 @@ namespace ODataProvider{
 		private string GetRelativePath(string a, string b)
 		{
 			string text = a;
-			bool flag = !StringHelper.u(a, PathConstants.Separators.Slash, true) && !StringHelper.u(a, "\\", true);
+			bool flag = !StringHelper.StartsWith(a, PathConstants.Separators.Slash, true) && !StringHelper.StartsWith(a, "\\", true);
 			string result;
 			if (!flag)
 			{
@@ -86,7 +86,7 @@ namespace ODataProvider{
 			else
 			{
 				text = StringHelper.Replace(text, "\\", "/");
-				flag = StringHelper.u(text, "/", false);
+				flag = StringHelper.StartsWith(text, "/", false);
 				if (!flag)
 				{
 					text = "/" + text;

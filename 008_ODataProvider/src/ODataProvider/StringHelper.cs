@@ -14,7 +14,7 @@ namespace ODataProvider
 		/// not, the name it stands for (escapes removed, backslash escapes the next character) is
 		/// written to the builder, if one is given.
 		/// </summary>
-		public static bool eU(string filter, System.Text.StringBuilder name)
+		public static bool IsLikePattern(string filter, System.Text.StringBuilder name)
 		{
 			if (filter == null) return true;
 			System.Text.StringBuilder literal = new System.Text.StringBuilder();
@@ -74,7 +74,7 @@ namespace ODataProvider
 		}
 
 		/// <summary>The format with its {n} places filled from the values.</summary>
-		public static string Uo(string format, string[] values) { return string.Format(format, (object[])values); }
+		public static string Format(string format, string[] values) { return string.Format(format, (object[])values); }
 
 		/// <summary>The text with the XML special characters escaped.</summary>
 		public static string EscapeXml(string text) { return SecurityElement.Escape(text ?? ""); }
@@ -92,7 +92,7 @@ namespace ODataProvider
 		public static string GetMessage(Exception error) { return error == null ? "" : error.Message; }
 
 		/// <summary>The format with two values filled in.</summary>
-		public static string Uo(string format, object first, object second) { return string.Format(format, first, second); }
+		public static string Format(string format, object first, object second) { return string.Format(format, first, second); }
 
 		/// <summary>The path of a folder within a location.</summary>
 		public static string G(string location, string folder, bool unused) { return GD(location) ? folder : System.IO.Path.Combine(location, folder); }
@@ -129,7 +129,7 @@ namespace ODataProvider
 		public static bool j(string path) { return !GD(path) && (System.IO.Directory.Exists(path) || System.IO.File.Exists(path)); }
 
 		/// <summary>Creates the folder (and the folders above it).</summary>
-		public static void u(string path) { System.IO.Directory.CreateDirectory(path); }
+		public static void CreateDirectory(string path) { System.IO.Directory.CreateDirectory(path); }
 
 		/// <summary>The path of a location without a closing separator.</summary>
 		public static string Gb(string path) { return path == null ? null : path.TrimEnd('/', '\\'); }
@@ -157,7 +157,7 @@ namespace ODataProvider
 		}
 
 		/// <summary>Whether a list holds the text, case ignored.</summary>
-		public static bool sc(string[] list, string text) { return sM(list, text) > -1; }
+		public static bool ContainsIgnoreCase(string[] list, string text) { return sM(list, text) > -1; }
 
 		/// <summary>The number as text.</summary>
 		public static string Gj(int value) { return value.ToString(System.Globalization.CultureInfo.InvariantCulture); }
@@ -223,7 +223,7 @@ namespace ODataProvider
 		public static string[] sZ(string text, string separator) { return text.Split(new string[] { separator }, StringSplitOptions.None); }
 
 		/// <summary>A name read from XML, its _xHHHH_ escapes (characters an XML name cannot hold) decoded.</summary>
-		public static string Gz(string name) { return System.Xml.XmlConvert.DecodeName(name); }
+		public static string DecodeXmlName(string name) { return System.Xml.XmlConvert.DecodeName(name); }
 	}
 
 	/// <summary>More text helpers of the part.</summary>

@@ -49,7 +49,7 @@ namespace ODataProvider
 		public void WriteStart(string id)
 		{
 			if(fb == 3) {
-				lS = StringHelper.bE(id);
+				lS = StringHelper.DecodeXmlEntities(id);
 			}
 		}
 		
@@ -144,7 +144,7 @@ namespace ODataProvider
 					try {
 						// Any attribute named isupsert that evaluates to true marks the item as an
 						// upsert.
-						if (StringHelper.EqualsIgnoreCase(hr.j(i), "isupsert") && StringHelper.ToBool(StringHelper.bE(hr.b(i)), false)) {
+						if (StringHelper.EqualsIgnoreCase(hr.j(i), "isupsert") && StringHelper.ToBool(StringHelper.DecodeXmlEntities(hr.b(i)), false)) {
 							TK.Header.H = true;
 							break;
 						}
@@ -180,7 +180,7 @@ namespace ODataProvider
 
 					for (int i = 0; i < hr.r(); i++)
 					{
-						this.pairs.Add(new NameValue(hr.j(i), StringHelper.bE(hr.b(i))));
+						this.pairs.Add(new NameValue(hr.j(i), StringHelper.DecodeXmlEntities(hr.b(i))));
 					}
 					
 					fb = 3;

@@ -260,7 +260,7 @@ namespace ODataProvider
 				}
 				else
 				{
-					throw new Exception(StringHelper.Uo("Unable to retrieve the column information of '{0}' table from '{1}' cache provider.", new string[] { objSourceTable.GetName(), this.Provider.UD() }));
+					throw new Exception(StringHelper.Format("Unable to retrieve the column information of '{0}' table from '{1}' cache provider.", new string[] { objSourceTable.GetName(), this.Provider.UD() }));
 				}
 			}
 			return saCachedColumns;

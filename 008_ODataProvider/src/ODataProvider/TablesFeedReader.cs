@@ -515,29 +515,29 @@ namespace ODataProvider
                TableEntry tbl = tables.s();
                if (xmlcurrentpath.ToLower().Equals("/json/value/name") || xmlcurrentpath.ToLower().Equals("/json/value/tablename"))
                {
-                  tbl.Name = StringHelper.sL(this.text, true);
+                  tbl.Name = StringHelper.DecodeXmlReferences(this.text, true);
                }
                else if (xmlcurrentpath.ToLower().Equals("/json/value/title"))
                {
-                  tbl.Title = StringHelper.sL(this.text, true);
+                  tbl.Title = StringHelper.DecodeXmlReferences(this.text, true);
                }
                else if (xmlcurrentpath.ToLower().Equals("/json/value/kind"))
                {
-                  tbl.Kind = StringHelper.sL(this.text, true);
+                  tbl.Kind = StringHelper.DecodeXmlReferences(this.text, true);
                }
                else if (xmlcurrentpath.ToLower().Equals("/json/value/url"))
                {
-                  string href = StringHelper.sL(this.text, true);
+                  string href = StringHelper.DecodeXmlReferences(this.text, true);
                   if (!href.StartsWith("http"))
                      href = ServiceRoot + href;
-                  tbl.Url = StringHelper.sL(href, true);
+                  tbl.Url = StringHelper.DecodeXmlReferences(href, true);
                }
             }
             else if ((xmlcurrentpath.ToLower().Equals("/json/d/entitysets") ||
                   xmlcurrentpath.ToLower().Equals("/json/entitysets")) && s.Equals(""))
             {
                TableEntry tbl = tables.s();
-               tbl.Name = StringHelper.sL(this.text, true);
+               tbl.Name = StringHelper.DecodeXmlReferences(this.text, true);
                tbl.Url = this.ServiceRoot + tbl.Name;
             }
 
@@ -562,7 +562,7 @@ namespace ODataProvider
          {
             if (exception == null)
             {
-               s2 = StringHelper.bE(s2);
+               s2 = StringHelper.DecodeXmlEntities(s2);
                this.Context.LD(s1, s2);
             }
          }
@@ -578,7 +578,7 @@ namespace ODataProvider
          {
             if (exception == null)
             {
-               s2 = StringHelper.bE(s2);
+               s2 = StringHelper.DecodeXmlEntities(s2);
                this.Context.Ug(s1, s2, cnt);
             }
          }

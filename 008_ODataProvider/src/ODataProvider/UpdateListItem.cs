@@ -48,7 +48,7 @@ namespace ODataProvider
 			{
 				if (!StringHelper.GD(args.DL("itemcount")))
 				{
-					var itemCount = StringHelper.GR(args.DL("itemcount"));
+					var itemCount = StringHelper.ToInt(args.DL("itemcount"));
 					for (var item = 0; item < itemCount; item++)
 					{
 						request.V();

@@ -31,7 +31,7 @@ namespace ODataProvider
 				if (!StringHelper.GD(args.DL("permissions")))
 				{
 					// Permissions must parse as a number; the role's permissions are a long value.
-					request.P(0, StringHelper.GR(args.DL("permissions")));
+					request.P(0, StringHelper.ToInt(args.DL("permissions")));
 				}
 				if (!StringHelper.GD(args.DL("newname")))
 				{

@@ -38,7 +38,7 @@ namespace ODataProvider
 		protected internal override bool AS()
 		{
 			// Bulk mode needs the BULK_UPSERT hint and a BatchOperationMode other than "General".
-			return StringHelper.sc(azl.Nc(t.GetStatement()), "BULK_UPSERT") && !StringHelper.EqualsIgnoreCase("General", azl.NU(DbOptions.BatchOperationMode));
+			return StringHelper.ContainsIgnoreCase(azl.Nc(t.GetStatement()), "BULK_UPSERT") && !StringHelper.EqualsIgnoreCase("General", azl.NU(DbOptions.BatchOperationMode));
 		}
 		/// <summary>
 		/// Execute

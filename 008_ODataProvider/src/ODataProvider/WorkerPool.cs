@@ -161,12 +161,12 @@ namespace ODataProvider
 		
 		private void trace(string message, string param1)
 		{
-			System.Console.Out.WriteLine(StringHelper.Uo(message, new string[] { param1 }));
+			System.Console.Out.WriteLine(StringHelper.Format(message, new string[] { param1 }));
 		}
 		
 		private void trace(string message, string param1, string param2)
 		{
-			System.Console.Out.WriteLine(StringHelper.Uo(message, new string[] { param1, param2 }));
+			System.Console.Out.WriteLine(StringHelper.Format(message, new string[] { param1, param2 }));
 		}
 		
 		/** Internal Worker */

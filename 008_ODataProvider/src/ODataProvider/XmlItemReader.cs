@@ -585,7 +585,7 @@ namespace ODataProvider {
 						string[] parts = StringHelper.sZ(column, "@");
 						CamlStringBuilder builder = new CamlStringBuilder();
 						for (int part = 0; part < parts.Length; part++) {
-							builder.vQ(StringHelper.Gz(parts[part]));
+							builder.vQ(StringHelper.DecodeXmlName(parts[part]));
 							if (part < parts.Length - 1) {
 								builder.vQ("@");
 							}
@@ -593,7 +593,7 @@ namespace ODataProvider {
 						column = builder.ToString();
 					}
 					else {
-						column = StringHelper.Gz(column);
+						column = StringHelper.DecodeXmlName(column);
 					}
 				}
 				// The prefix is added only to names without a namespace colon.
