@@ -33,7 +33,7 @@ namespace ODataProvider
 				case ComparisonType.LIKE: return PatternMatcher.G(Text(left), StringHelper.GA(Text(right)));
 				case ComparisonType.CONTAINS: return Text(left).IndexOf(Text(right), StringComparison.OrdinalIgnoreCase) >= 0;
 			}
-			throw ErrorFactory2.e("ComparisonException", "The comparison {0} is not supported.", op);
+			throw ErrorFactory2.Create("ComparisonException", "The comparison {0} is not supported.", op);
 		}
 
 		private bool Contains(object list, object value)

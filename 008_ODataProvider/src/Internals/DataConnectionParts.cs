@@ -35,7 +35,7 @@ namespace ODataProvider
 		private IDataAccess Open(string providerName, NameValueStore properties)
 		{
 			connection.WriteLog("Cache database requested: " + providerName, 2);
-			throw ErrorFactory2.e("CacheException", "The cache database provider {0} is not available.", providerName);
+			throw ErrorFactory2.Create("CacheException", "The cache database provider {0} is not available.", providerName);
 		}
 	}
 
@@ -83,7 +83,7 @@ namespace ODataProvider
 
 		public ValueList<BuilderState> G(ExecutionTicket ticket)
 		{
-			throw ErrorFactory2.e("ScriptException", "The schema script {0} cannot be run: the script runtime is not available.", ticket.Path);
+			throw ErrorFactory2.Create("ScriptException", "The schema script {0} cannot be run: the script runtime is not available.", ticket.Path);
 		}
 
 		/// <summary>The kind of the connection's internal procedure scripts (NAME.mirorel).</summary>
@@ -142,7 +142,7 @@ namespace ODataProvider
 			if (ticket == null)
 			{
 				if (optional) return new ValueList<BuilderState>();
-				throw ErrorFactory2.e("ScriptException", "The schema script {0} was not found.", scriptName);
+				throw ErrorFactory2.Create("ScriptException", "The schema script {0} was not found.", scriptName);
 			}
 			return G(ticket);
 		}

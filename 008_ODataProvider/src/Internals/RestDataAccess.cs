@@ -97,7 +97,7 @@ namespace ODataProvider
 			SqlStatement statement = parsed == null ? null : parsed.GetStatement();
 			if (statement == null || statement.GetTable() == null)
 			{
-				throw ErrorFactory2.e("ExecutionException", "Only statements on a table are run here: {0}", parsed == null ? "" : parsed.GetOriginal());
+				throw ErrorFactory2.Create("ExecutionException", "Only statements on a table are run here: {0}", parsed == null ? "" : parsed.GetOriginal());
 			}
 			SqlMemoryQuery.RefuseSubQueries(statement.GetCriteria());
 			string table = ColumnInfoFactory.W(statement.GetTable().GetName());
@@ -146,7 +146,7 @@ namespace ODataProvider
 		private IResultSet ExecuteProcedure(string name, SqlParser parsed, QueryParameterCollection parameters)
 		{
 			string script = catalog.GetScript(name.ToUpperInvariant() + ".MIROREL");
-			if (script == null) throw ErrorFactory2.e("ExecutionException", "The procedure {0} is not found.", name);
+			if (script == null) throw ErrorFactory2.Create("ExecutionException", "The procedure {0} is not found.", name);
 			PropertyBag input = new PropertyBag();
 			foreach (QueryParameter parameter in parameters)
 			{
@@ -175,7 +175,7 @@ namespace ODataProvider
 			string name = args.DL("operationname");
 			if (StringHelper.EqualsIgnoreCase(name, "GetOAuthAccessToken") || StringHelper.EqualsIgnoreCase(name, "GetOAuthAuthorizationURL") || StringHelper.EqualsIgnoreCase(name, "RefreshOAuthAccessToken"))
 			{
-				throw ErrorFactory2.e("ExecutionException", "The procedure {0} signs in through Azure AD with the embedded client credentials, which are not decoded in this build.", name);
+				throw ErrorFactory2.Create("ExecutionException", "The procedure {0} signs in through Azure AD with the embedded client credentials, which are not decoded in this build.", name);
 			}
 			SharePointConnection2 connection = (SharePointConnection2)args.DD("connection");
 			BuilderState request = args.Qo();
@@ -203,7 +203,7 @@ namespace ODataProvider
 			Action<CommandArguments> operation;
 			if (!call.Success || !Operations.TryGetValue(call.Groups[1].Value, out operation))
 			{
-				throw ErrorFactory2.e("ExecutionException", "The script {0} runs a script that the operation map does not name, and scripts are not run here: there is no script runtime.", scriptName);
+				throw ErrorFactory2.Create("ExecutionException", "The script {0} runs a script that the operation map does not name, and scripts are not run here: there is no script runtime.", scriptName);
 			}
 			Rows rows = new Rows();
 			ExecutionContext context = new ExecutionContext(inputs, rows);

@@ -92,7 +92,7 @@ namespace ODataProvider
 			SqlQueryStatement select = query.GetQuery() == null ? null : query.GetQuery().GetSelect();
 			if (select == null || select.GetTable() == null)
 			{
-				throw ErrorFactory2.e("ExecutionException", "Only SELECT statements on the Lists view and on lists are run here: {0}", query.GetQuery() == null ? "" : query.GetQuery().GetOriginal());
+				throw ErrorFactory2.Create("ExecutionException", "Only SELECT statements on the Lists view and on lists are run here: {0}", query.GetQuery() == null ? "" : query.GetQuery().GetOriginal());
 			}
 			string table = ColumnInfoFactory.W(select.GetTable().GetName());
 			if (table.StartsWith("sys_", StringComparison.OrdinalIgnoreCase))
@@ -101,7 +101,7 @@ namespace ODataProvider
 			}
 			if (select.IsJoinQuery() || (select.GetGroupBy() != null && select.GetGroupBy().Size() > 0))
 			{
-				throw ErrorFactory2.e("ExecutionException", "Joins and GROUP BY are not evaluated here: {0}", query.GetQuery().GetOriginal());
+				throw ErrorFactory2.Create("ExecutionException", "Joins and GROUP BY are not evaluated here: {0}", query.GetQuery().GetOriginal());
 			}
 			ColumnInfo[] columns;
 			List<BuilderState> rows;
@@ -156,7 +156,7 @@ namespace ODataProvider
 			string table = ColumnInfoFactory.W(statement.GetTable().GetName());
 			if (StringHelper.EqualsIgnoreCase(table, ListsView) || table.StartsWith("sys_", StringComparison.OrdinalIgnoreCase))
 			{
-				throw ErrorFactory2.e("ExecutionException", "The {0} table cannot be changed.", table);
+				throw ErrorFactory2.Create("ExecutionException", "The {0} table cannot be changed.", table);
 			}
 			if (StringHelper.EqualsIgnoreCase(table, "Views")) return WriteViews(parsed, parameters);
 			ColumnResolver listColumns = ReadListColumns(table);
@@ -187,7 +187,7 @@ namespace ODataProvider
 				rows = rows.FindAll(row => criteria == null || true.Equals(Evaluate(criteria, row, parameters)));
 			}
 			ColumnInfo key = Array.Find(columns, c => c.GetIsKey());
-			if (key == null) throw ErrorFactory2.e("ExecutionException", "The {0} list has no ID column.", table);
+			if (key == null) throw ErrorFactory2.Create("ExecutionException", "The {0} list has no ID column.", table);
 			foreach (BuilderState row in rows)
 			{
 				PropertyBag input = WriteInputs(table);
@@ -221,7 +221,7 @@ namespace ODataProvider
 		{
 			string name = ColumnInfoFactory.W(parsed.GetExec().GetTable().GetName());
 			string script = SharePointCatalog.ForCatalog("SOAP").GetScript(name.ToUpperInvariant() + ".MIROREL");
-			if (script == null) throw ErrorFactory2.e("ExecutionException", "The procedure {0} is not found.", name);
+			if (script == null) throw ErrorFactory2.Create("ExecutionException", "The procedure {0} is not found.", name);
 			Match call = Regex.Match(script, "op=[\"'](\\w+)[\"']");
 			Match operation = Regex.Match(script, "attr=\"(?:globalin\\.|_input\\.)?operationname\"\\s+value=\"(\\w+)\"");
 			ConnectionCommandBase run = null;
@@ -230,7 +230,7 @@ namespace ODataProvider
 			else if (call.Success && call.Groups[1].Value == "sharepointadoCreateSchema") run = new SchemaGenerator();
 			if (run == null)
 			{
-				throw ErrorFactory2.e("ExecutionException", "The procedure {0} runs a script that the operation map does not name, and scripts are not run here: there is no script runtime.", name);
+				throw ErrorFactory2.Create("ExecutionException", "The procedure {0} runs a script that the operation map does not name, and scripts are not run here: there is no script runtime.", name);
 			}
 			PropertyBag inputs = new PropertyBag();
 			foreach (QueryParameter parameter in parameters)
@@ -264,7 +264,7 @@ namespace ODataProvider
 		private static ColumnInfo Column(ColumnInfo[] columns, string name)
 		{
 			ColumnInfo found = Array.Find(columns, c => StringHelper.EqualsIgnoreCase(c.GetColumnName(), name));
-			if (found == null) throw ErrorFactory2.e("ExecutionException", "The {0} column is not found.", name);
+			if (found == null) throw ErrorFactory2.Create("ExecutionException", "The {0} column is not found.", name);
 			return found;
 		}
 
@@ -409,7 +409,7 @@ namespace ODataProvider
 					continue;
 				}
 				ColumnInfo found = Array.Find(columns, c => StringHelper.EqualsIgnoreCase(c.GetColumnName(), column.GetColumnName()));
-				if (found == null) throw ErrorFactory2.e("ExecutionException", "The {0} column is not found.", column.GetColumnName());
+				if (found == null) throw ErrorFactory2.Create("ExecutionException", "The {0} column is not found.", column.GetColumnName());
 				picked.Add(!column.HasAlias() ? found : ColumnInfo.CreateFrom(found, picked.Count, found.GetCatalogName(), found.GetSchemaName(), found.GetTableName(), found.GetTableName(),
 					found.GetColumnName(), column.GetAlias(), found.GetDataType(), found.GetBinaryDataType(), found.GetColumnSize(), found.GetPrecision(), found.GetScale(),
 					found.GetIsDbGenerated(), found.GetIsOwnedByDB(), found.GetIsHidden(), found.GetIsNullable(), found.GetIsReadonly(), found.GetIsKey(), found.GetIsAutoIncrement(), found.GetDescription(), found.GetReference()));
@@ -452,7 +452,7 @@ namespace ODataProvider
 			if (SqlValueExpression.IsParameter(expression))
 			{
 				QueryParameter parameter = ColumnInfoProvider.u(parameters, ((SqlValueExpression)expression).GetParameterName());
-				if (parameter == null) throw ErrorFactory2.e("ExecutionException", "Parameter {0} was not found in the parameter collection.", ((SqlValueExpression)expression).GetParameterName());
+				if (parameter == null) throw ErrorFactory2.Create("ExecutionException", "Parameter {0} was not found in the parameter collection.", ((SqlValueExpression)expression).GetParameterName());
 				return parameter.GetOriginalValue();
 			}
 			if (expression is SqlOperationExpression)
@@ -495,7 +495,7 @@ namespace ODataProvider
 
 			protected override SqlColumn Visit(SqlColumn column)
 			{
-				if (column is SqlGeneralColumn && !Array.Exists(columns, c => StringHelper.EqualsIgnoreCase(c.GetColumnName(), column.GetColumnName()))) throw ErrorFactory2.e("ExecutionException", "The {0} column is not found.", column.GetColumnName());
+				if (column is SqlGeneralColumn && !Array.Exists(columns, c => StringHelper.EqualsIgnoreCase(c.GetColumnName(), column.GetColumnName()))) throw ErrorFactory2.Create("ExecutionException", "The {0} column is not found.", column.GetColumnName());
 				return base.Visit(column);
 			}
 		}
@@ -630,24 +630,24 @@ namespace ODataProvider
 			else if (view[0] == "Permissions")
 			{
 				// With an ItemID the script lists the item's members (sharepointadoListMembers), which is not in the first commit.
-				if (!StringHelper.GD(input.Dk("ItemID"))) throw ErrorFactory2.e("ExecutionException", "The members of an item (Permissions with an ItemID) are not listed in this build.");
+				if (!StringHelper.GD(input.Dk("ItemID"))) throw ErrorFactory2.Create("ExecutionException", "The members of an item (Permissions with an ItemID) are not listed in this build.");
 				new ObjectPermissionsActivity().Execute(args);
 			}
 			else if (view[0] == "Subsites") new GetSubsite().Execute(args);
 			else if (view[0] == "FileVersions")
 			{
-				if (StringHelper.GD(input.Dk("Library"))) throw ErrorFactory2.e("ExecutionException", "A Library must be specified when selecting available file versions from FileVersions.");
-				if (StringHelper.GD(input.Dk("File"))) throw ErrorFactory2.e("ExecutionException", "A File must be specified when selecting the available file versions from FileVersions.");
+				if (StringHelper.GD(input.Dk("Library"))) throw ErrorFactory2.Create("ExecutionException", "A Library must be specified when selecting available file versions from FileVersions.");
+				if (StringHelper.GD(input.Dk("File"))) throw ErrorFactory2.Create("ExecutionException", "A File must be specified when selecting the available file versions from FileVersions.");
 				new ListFileVersions().Execute(args);
 			}
 			else if (view[0] == "Attachments")
 			{
-				if (StringHelper.GD(input.Dk("List")) || StringHelper.GD(input.Dk("ItemID"))) throw ErrorFactory2.e("ExecutionException", "Both a List and an ItemId must be specified to return Attachments.");
+				if (StringHelper.GD(input.Dk("List")) || StringHelper.GD(input.Dk("ItemID"))) throw ErrorFactory2.Create("ExecutionException", "Both a List and an ItemId must be specified to return Attachments.");
 				new ListAttachmentsActivity().Execute(args);
 			}
 			else
 			{
-				if (StringHelper.GD(input.Dk("List")) && StringHelper.GD(input.Dk("ID"))) throw ErrorFactory2.e("ExecutionException", "Please specify the List you are requesting Views for in your query.");
+				if (StringHelper.GD(input.Dk("List")) && StringHelper.GD(input.Dk("ID"))) throw ErrorFactory2.Create("ExecutionException", "Please specify the List you are requesting Views for in your query.");
 				args.GetRows().AddRange(RunViewOperation("spsListViews", input, null, parameters));
 			}
 			List<BuilderState> rows = new List<BuilderState>();

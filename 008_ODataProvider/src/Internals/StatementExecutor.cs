@@ -114,7 +114,7 @@ namespace ODataProvider
 			if (azl.GetBoolProperty("readonly", false) && !azl.GetQueryPassthrough() && t != null && t.GetStatement() != null
 				&& !(t.GetStatement() is SqlQueryStatement) && t.GetStatementType() != StatementType.EXEC)
 			{
-				throw ErrorFactory2.e("ExecuteException", "The read-only data source supports only SELECT queries.");
+				throw ErrorFactory2.Create("ExecuteException", "The read-only data source supports only SELECT queries.");
 			}
 		}
 
@@ -124,7 +124,7 @@ namespace ODataProvider
 			foreach (SqlValueExpression marker in t == null ? new SqlCollection<SqlValueExpression>() : t.GetParameterList())
 			{
 				QueryParameter parameter = ColumnProvider.i(w, marker);
-				if (parameter == null) throw ErrorFactory2.e("CommandException", "Unable to bind the parameter: {0}.", marker.GetParameterName());
+				if (parameter == null) throw ErrorFactory2.Create("CommandException", "Unable to bind the parameter: {0}.", marker.GetParameterName());
 				marker.UpdateValue(new SqlValue(parameter.GetDataType(), parameter.GetOriginalValue()));
 			}
 		}

@@ -16,7 +16,7 @@ namespace ODataProvider
 			// Same DDL capability gate as create and drop, reported as ALTER.
 			if (r && !azl.NF(ProviderCapability.DDL))
 			{
-				throw ErrorFactory2.e("AlterTableStatement", "The provider does not allow the {0} operation.", "ALTER");
+				throw ErrorFactory2.Create("AlterTableStatement", "The provider does not allow the {0} operation.", "ALTER");
 			}
 		}
 		/// <summary>

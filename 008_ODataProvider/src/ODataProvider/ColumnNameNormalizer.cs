@@ -187,7 +187,7 @@ namespace ODataProvider
                     array[0] = columnName;
                     // Null comes back only after ResolveConflict has trimmed the name down to
                     // empty without finding a free suffix.
-                    throw ErrorFactory2.e(text3, text4, array);
+                    throw ErrorFactory2.Create(text3, text4, array);
                 }
             }
 

@@ -26,7 +26,7 @@ namespace ODataProvider
 			// Any DDL is refused when r is set and the provider lacks the DDL capability.
 			if (r && !azl.NF(ProviderCapability.DDL))
 			{
-				throw ErrorFactory2.e("CreateTableStatement", "The provider does not allow the {0} operation.", "CREATE");
+				throw ErrorFactory2.Create("CreateTableStatement", "The provider does not allow the {0} operation.", "CREATE");
 			}
 		}
 	}

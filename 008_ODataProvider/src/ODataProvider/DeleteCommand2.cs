@@ -17,7 +17,7 @@ namespace ODataProvider
 			base.ValidateProvider();
 			if (r && !azl.NF(ProviderCapability.DELETE) && t.GetDelete() != null)
 			{
-				throw ErrorFactory2.e("DeleteStatement", "The provider does not allow the {0} operation.", "DELETE");
+				throw ErrorFactory2.Create("DeleteStatement", "The provider does not allow the {0} operation.", "DELETE");
 			}
 		}
 		/// <summary>

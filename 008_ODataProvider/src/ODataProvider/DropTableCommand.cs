@@ -24,7 +24,7 @@ namespace ODataProvider
 			// Same DDL capability gate as create and alter, reported as DROP.
 			if (r && !azl.NF(ProviderCapability.DDL))
 			{
-				throw ErrorFactory2.e("DropTableStatement", "The provider does not allow the {0} operation.", "DROP");
+				throw ErrorFactory2.Create("DropTableStatement", "The provider does not allow the {0} operation.", "DROP");
 			}
 		}
 	}

@@ -39,7 +39,7 @@ namespace ODataProvider
                     if (parameter == null)
                     {
                         object[] args = new object[] { columnName };
-                        throw ErrorFactory2.e("CommandException", "Unable to bind the parameter: {0}.", args);
+                        throw ErrorFactory2.Create("CommandException", "Unable to bind the parameter: {0}.", args);
                     }
                     value = parameter.GetOriginalValue();
                 }

@@ -64,7 +64,7 @@ namespace ODataProvider
 					}
 					else
 					{
-						throw new CompileException("", ErrorFactory2.c("The table '{0}' was not found in the metadata database.", new object[]{name}));
+						throw new CompileException("", ErrorFactory2.Format("The table '{0}' was not found in the metadata database.", new object[]{name}));
 					}
 				}
 			}

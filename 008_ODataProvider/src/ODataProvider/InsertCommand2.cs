@@ -151,12 +151,12 @@ namespace ODataProvider
 						// meeting a null one fails with the parameter's name.
 						if (parameterIndex >= w.Size())
 						{
-							throw new CompileException("EvdeFenStatement", ErrorFactory2.c("Unable to bind the parameter: {0}.", new object[]{((SqlValueExpression)column.GetValueExpr()).GetParameterName()}));
+							throw new CompileException("EvdeFenStatement", ErrorFactory2.Format("Unable to bind the parameter: {0}.", new object[]{((SqlValueExpression)column.GetValueExpr()).GetParameterName()}));
 						}
 						QueryParameter parameter = w.Get(parameterIndex++);
 						if (parameter == null)
 						{
-							throw new CompileException("EvdeFenStatement", ErrorFactory2.c("Unable to bind the parameter: {0}.", new object[]{((SqlValueExpression)column.GetValueExpr()).GetParameterName()}));
+							throw new CompileException("EvdeFenStatement", ErrorFactory2.Format("Unable to bind the parameter: {0}.", new object[]{((SqlValueExpression)column.GetValueExpr()).GetParameterName()}));
 						}
 						// Parameter values are turned into text with the configured source
 						// datetime format and the current culture.

@@ -121,7 +121,7 @@ namespace ODataProvider {
 				// Any table type not listed here is reported as a missing table. Names are
 				// compared through EqualsIgnoreCase, and sys_connection_props and sys_connection_properties
 				// share one layout.
-				throw new CompileException("", ErrorFactory2.c("The table [{0}] does not exist.", tableType));
+				throw new CompileException("", ErrorFactory2.Format("The table [{0}] does not exist.", tableType));
 			}
 
 			return tableColumnList.W();
@@ -133,7 +133,7 @@ namespace ODataProvider {
 			EvdeFen.Sql.SqlParser queryParser = query.GetQuery();
 			if (queryParser.GetSelect() == null)
 			{
-				throw ExceptionFactory.CreateExceptionWithText(400, ErrorFactory2.c("Only SELECT queries can be executed on metadata tables.", new object[0]));
+				throw ExceptionFactory.CreateExceptionWithText(400, ErrorFactory2.Format("Only SELECT queries can be executed on metadata tables.", new object[0]));
 			}
 			EvdeFen.Sql.SqlQueryStatement select = queryParser.GetSelect();
 			EvdeFen.Sql.SqlTable fromTable = select.GetTable();
@@ -1808,7 +1808,7 @@ namespace ODataProvider {
 					string sourceName = sqlTokenizer.NextToken().Value;
 					if (!sqlTokenizer.EOF())
 					{
-						throw new CompileException("ParseReference", ErrorFactory2.c("CustomizedSysTableOrViewColumns value is invalid.", new object[0]));
+						throw new CompileException("ParseReference", ErrorFactory2.Format("CustomizedSysTableOrViewColumns value is invalid.", new object[0]));
 					}
 					if (!StringHelper.GD(outputName) && !StringHelper.GD(sourceName))
 					{
@@ -2337,7 +2337,7 @@ namespace ODataProvider {
 					EvdeFen.Sql.QueryParameter queryParameter = ColumnInfoProvider.u(parameters, ((EvdeFen.Sql.SqlValueExpression)(object)indexedInExpressions[i]).GetParameterName());
 					if (queryParameter == null)
 					{
-						throw ExceptionFactory.CreateExceptionWithText(400, ErrorFactory2.c("Parameter {0} was not found in the parameter collection.", ((EvdeFen.Sql.SqlValueExpression)(object)indexedInExpressions[i]).GetParameterName()));
+						throw ExceptionFactory.CreateExceptionWithText(400, ErrorFactory2.Format("Parameter {0} was not found in the parameter collection.", ((EvdeFen.Sql.SqlValueExpression)(object)indexedInExpressions[i]).GetParameterName()));
 					}
 					values[i] = queryParameter.GetValueAsString();
 				}
@@ -2407,7 +2407,7 @@ namespace ODataProvider {
 				EvdeFen.Sql.QueryParameter queryParameter = ColumnInfoProvider.u(parameters, ((EvdeFen.Sql.SqlValueExpression)(object)indexedExpression).GetParameterName());
 				if (queryParameter == null)
 				{
-					throw ExceptionFactory.CreateExceptionWithText(400, ErrorFactory2.c("Parameter {0} was not found in the parameter collection.", ((EvdeFen.Sql.SqlValueExpression)(object)indexedExpression).GetParameterName()));
+					throw ExceptionFactory.CreateExceptionWithText(400, ErrorFactory2.Format("Parameter {0} was not found in the parameter collection.", ((EvdeFen.Sql.SqlValueExpression)(object)indexedExpression).GetParameterName()));
 				}
 				return queryParameter.GetValueAsString();
 			}

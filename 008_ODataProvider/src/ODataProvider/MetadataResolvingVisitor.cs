@@ -146,7 +146,7 @@ namespace ODataProvider
                 var array = new object[2];
                 array[0] = column.GetColumnName();
                 array[1] = "";
-                throw ErrorFactory2.e(text, text2, array);
+                throw ErrorFactory2.Create(text, text2, array);
             }
         }
 

@@ -113,7 +113,7 @@ namespace ODataProvider
 				}
 				else
 				{
-					parseError=ErrorFactory2.e("500","Invalid XML markup. Expected xml, but instead found [{0}].",payloadFormat);
+					parseError=ErrorFactory2.Create("500","Invalid XML markup. Expected xml, but instead found [{0}].",payloadFormat);
 				}
 			}
 		}

@@ -137,7 +137,7 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
           atomReader.SetNameCase(CollectionFormat);
           atomReader.FeedString(text);
         } else {
-          error = ErrorFactory2.e("500", "Invalid markup. Expected xml or json, but instead found [{0}].", PayloadFormat);
+          error = ErrorFactory2.Create("500", "Invalid markup. Expected xml or json, but instead found [{0}].", PayloadFormat);
         }
       } catch (System.Exception ex) {
         error = ex;
@@ -159,7 +159,7 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
           atomReader.SetNameCase(CollectionFormat);
           atomReader.FeedChars(buffer, offset, count);
         } else {
-          error = ErrorFactory2.e("500", "Invalid markup. Expected xml or json, but instead found [{0}].", PayloadFormat);
+          error = ErrorFactory2.Create("500", "Invalid markup. Expected xml or json, but instead found [{0}].", PayloadFormat);
         }
       } catch (System.Exception ex) {
         error = ex;

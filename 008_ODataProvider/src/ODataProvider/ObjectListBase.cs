@@ -149,24 +149,18 @@ namespace ODataProvider
 	internal static class ErrorFactory2
 	{
 		/// <summary>The message with its {n} places filled.</summary>
-		public static string c(string message, params object[] args) { return args == null || args.Length == 0 ? message : string.Format(message, args); }
-
-		/// <summary>The message with its {n} places filled.</summary>
-		public static string Format(string message, params object[] args) { return c(message, args); }
+		public static string Format(string message, params object[] args) { return args == null || args.Length == 0 ? message : string.Format(message, args); }
 
 		/// <summary>The message (no translation).</summary>
 		public static string Localize(string message) { return message; }
 
 		/// <summary>The message (no translation) with its {n} places filled.</summary>
-		public static string Localize(string message, object[] args) { return c(message, args); }
+		public static string Localize(string message, object[] args) { return Format(message, args); }
 
 		/// <summary>An error with the code and the message, its {n} places filled.</summary>
-		public static CompileException e(string code, string message, params object[] args) { return new CompileException(code, c(message, args)); }
+		public static CompileException Create(string code, string message, params object[] args) { return new CompileException(code, Format(message, args)); }
 
 		/// <summary>An error with the code and the message, its {n} places filled.</summary>
-		public static CompileException Create(string code, string message, params object[] args) { return e(code, message, args); }
-
-		/// <summary>An error with the code and the message, its {n} places filled.</summary>
-		public static CompileException CreateException(string code, string message, params object[] args) { return e(code, message, args); }
+		public static CompileException CreateException(string code, string message, params object[] args) { return Create(code, message, args); }
 	}
 }

@@ -288,7 +288,7 @@ namespace ODataProvider
                 var message = "The method '{0}' is not supported yet.";
                 var array = new object[1];
                 array[0] = "setIndexWithinPage";
-                throw new CompileException(text, ErrorFactory2.c(message, array));
+                throw new CompileException(text, ErrorFactory2.Format(message, array));
             }
 
             return moved;
@@ -314,7 +314,7 @@ namespace ODataProvider
             var message = "The method '{0}' is not supported yet.";
             var array = new object[1];
             array[0] = "setCacheSize";
-            throw new CompileException(text, ErrorFactory2.c(message, array));
+            throw new CompileException(text, ErrorFactory2.Format(message, array));
         }
 
         //
@@ -337,7 +337,7 @@ namespace ODataProvider
                 var message = "The method '{0}' is not supported yet.";
                 var array = new object[1];
                 array[0] = "getRowsInPage";
-                throw new CompileException(text, ErrorFactory2.c(message, array));
+                throw new CompileException(text, ErrorFactory2.Format(message, array));
             }
 
             return rows;
@@ -363,7 +363,7 @@ namespace ODataProvider
                 var message = "The method '{0}' is not supported yet.";
                 var array = new object[1];
                 array[0] = "getCacheSize";
-                throw new CompileException(text, ErrorFactory2.c(message, array));
+                throw new CompileException(text, ErrorFactory2.Format(message, array));
             }
 
             return size;
@@ -389,7 +389,7 @@ namespace ODataProvider
                 var message = "The method '{0}' is not supported yet.";
                 var array = new object[1];
                 array[0] = "moveToFirstPage";
-                throw new CompileException(text, ErrorFactory2.c(message, array));
+                throw new CompileException(text, ErrorFactory2.Format(message, array));
             }
 
             return moved;
@@ -415,7 +415,7 @@ namespace ODataProvider
                 var message = "The method '{0}' is not supported yet.";
                 var array = new object[1];
                 array[0] = "nextPage";
-                throw new CompileException(text, ErrorFactory2.c(message, array));
+                throw new CompileException(text, ErrorFactory2.Format(message, array));
             }
 
             return fetched;
@@ -442,7 +442,7 @@ namespace ODataProvider
             bool flag = !(CurrentRow == -1);
             if (!flag)
             {
-                throw new CompileException("WrapperResultSet", ErrorFactory2.c("You must iterate through the result set and check for the next row before reading from it.", new object[0]));
+                throw new CompileException("WrapperResultSet", ErrorFactory2.Format("You must iterate through the result set and check for the next row before reading from it.", new object[0]));
             }
 
             // Both arrays are indexed by the requested column position, not by the inner result

@@ -113,7 +113,7 @@ internal abstract class RequestBase : ProtocolBase
 			{
 				// Only http and https urls are accepted.
 				if (!Url.ToLower().StartsWith("http://") && !Url.ToLower().StartsWith("https://"))
-					throw (ErrorFactory2.e("HttpException", "The url must begin with http:// or https://"));
+					throw (ErrorFactory2.Create("HttpException", "The url must begin with http:// or https://"));
 			}
 			User = args.DL("user");
 			Password = args.DL("password");

@@ -508,7 +508,7 @@ namespace ODataProvider
 				// alone throws.
 				if (hasReference && reference.IndexOf('.') == -1)
 				{
-					throw ErrorFactory2.e("ConnectionException", "Reference [{0}] does not contain table name and column name.", reference);
+					throw ErrorFactory2.Create("ConnectionException", "Reference [{0}] does not contain table name and column name.", reference);
 				}
 
 				if (isKey || hasReference)
@@ -535,13 +535,13 @@ namespace ODataProvider
 			string providerName = GetCacheDriver().W();
 			if (StringHelper.GD(providerName))
 			{
-				throw ErrorFactory2.e("CacheException", "No driver for the cache database was configured. Set this with the CacheDriver property.");
+				throw ErrorFactory2.Create("CacheException", "No driver for the cache database was configured. Set this with the CacheDriver property.");
 			}
 
 			string cacheConnection = GetCacheDriver().m();
 			if (StringHelper.GD(cacheConnection))
 			{
-				throw ErrorFactory2.e("CacheException", "The connection string to the cache was not configured. Set this with the CacheConnection property.");
+				throw ErrorFactory2.Create("CacheException", "The connection string to the cache was not configured. Set this with the CacheConnection property.");
 			}
 
 			NameValueStore cacheProperties = new NameValueStore();
@@ -1764,11 +1764,11 @@ namespace ODataProvider
 					}
 					else if (usesSchemaFolder)
 					{
-						throw ErrorFactory2.e("ConnectionException", "The file or the folder provided in the connection string does not exist. This provider uses multiple schemas so you must ensure a subfolder exists for the specified schema. Location: {0}", folder);
+						throw ErrorFactory2.Create("ConnectionException", "The file or the folder provided in the connection string does not exist. This provider uses multiple schemas so you must ensure a subfolder exists for the specified schema. Location: {0}", folder);
 					}
 					else
 					{
-						throw ErrorFactory2.e("ConnectionException", "The file or the folder provided in the connection string does not exist. Location: {0}", folder);
+						throw ErrorFactory2.Create("ConnectionException", "The file or the folder provided in the connection string does not exist. Location: {0}", folder);
 					}
 				}
 			}
@@ -1987,7 +1987,7 @@ namespace ODataProvider
 			PathInfo file = new PathInfo(path);
 			if (!file.F())
 			{
-				throw ErrorFactory2.e("ConnectionException", "Loading runtime settings failed. The file specified does not exist. File: {0}.", path);
+				throw ErrorFactory2.Create("ConnectionException", "Loading runtime settings failed. The file specified does not exist. File: {0}.", path);
 			}
 			string content = StringHelper.s(path);
 			int start;
@@ -2398,7 +2398,7 @@ namespace ODataProvider
 					}
 					else
 					{
-						throw new ErrorFormatter(ErrorFactory2.c("The column name [{0}] already exists.", column.GetColumnName()));
+						throw new ErrorFormatter(ErrorFactory2.Format("The column name [{0}] already exists.", column.GetColumnName()));
 					}
 				}
 			}
@@ -2899,7 +2899,7 @@ namespace ODataProvider
 			// A named table that yields no columns is an error, not an empty result.
 			if (table != null && columns.e() == 0)
 			{
-				throw ErrorFactory2.e("ConnectionException", "Unable to retrieve columns for table [{0}].", table == null ? "<NULL>" : table);
+				throw ErrorFactory2.Create("ConnectionException", "Unable to retrieve columns for table [{0}].", table == null ? "<NULL>" : table);
 			}
 
 			return columns.W();
@@ -3438,7 +3438,7 @@ namespace ODataProvider
 				}
 				catch (Exception ex)
 				{
-					throw new CompileException("ParseReference", ErrorFactory2.c("Reference value is invalid."), ex);
+					throw new CompileException("ParseReference", ErrorFactory2.Format("Reference value is invalid."), ex);
 				}
 
 				SqlExpressionList expressionList = null;
@@ -3478,7 +3478,7 @@ namespace ODataProvider
 							// primary-key table cannot be known.
 							if (referencedTable == null)
 							{
-								throw new CompileException("ParseReference", ErrorFactory2.c("Reference value is invalid."));
+								throw new CompileException("ParseReference", ErrorFactory2.Format("Reference value is invalid."));
 							}
 
 							pkCatalog = referencedTable.GetCatalog();
@@ -3492,7 +3492,7 @@ namespace ODataProvider
 						EvdeFen.Sql.SqlTable referencedTable = ((EvdeFen.Sql.SqlGeneralColumn)item).GetTable();
 						if (referencedTable == null)
 						{
-							throw new CompileException("ParseReference", ErrorFactory2.c("Reference value is invalid."));
+							throw new CompileException("ParseReference", ErrorFactory2.Format("Reference value is invalid."));
 						}
 
 						pkCatalog = referencedTable.GetCatalog();

@@ -107,11 +107,11 @@ namespace ODataProvider
             if (this.r && !base.azl.IsProviderCapability(ProviderCapability.EXECUTE))
             {
                 object[] args = new object[] { "EXECUTE" };
-                throw ErrorFactory2.e("SpStatement", "The provider does not allow the {0} operation.", args);
+                throw ErrorFactory2.Create("SpStatement", "The provider does not allow the {0} operation.", args);
             }
             if (base.azl.GetBoolProperty("readonly", false) && !base.azl.GetQueryPassthrough())
             {
-                throw ErrorFactory2.e("ExecuteException", "The read-only data source supports only SELECT queries.", new object[0]);
+                throw ErrorFactory2.Create("ExecuteException", "The read-only data source supports only SELECT queries.", new object[0]);
             }
         }
 
@@ -136,7 +136,7 @@ namespace ODataProvider
                 if ((procedures == null) || (procedures.e() == 0))
                 {
                     object[] args = new object[] { table.GetName() };
-                    throw ErrorFactory2.e("ExecuteException", "The procedure '{0}' does not exist.", args);
+                    throw ErrorFactory2.Create("ExecuteException", "The procedure '{0}' does not exist.", args);
                 }
             }
             StoredProcedureParameterList parameterList = null;
@@ -148,7 +148,7 @@ namespace ODataProvider
                     if ((s == null) || (s.Length <= 0))
                     {
                         object[] objArray2 = new object[] { s };
-                        throw ErrorFactory2.e("ExecuteException", "Parameter name is empty.", objArray2);
+                        throw ErrorFactory2.Create("ExecuteException", "Parameter name is empty.", objArray2);
                     }
                     // A leading "@" is dropped before the name is matched.
                     if (s.StartsWith("@"))
@@ -192,7 +192,7 @@ namespace ODataProvider
                             if ((num2 == -1) || (parameterList.IndexOfParameter(TextHelper.Substring(s, 0, num2)) == -1))
                             {
                                 object[] objArray3 = new object[] { s };
-                                throw ErrorFactory2.e("ExecuteException", "The parameter '{0}' does not exist.", objArray3);
+                                throw ErrorFactory2.Create("ExecuteException", "The parameter '{0}' does not exist.", objArray3);
                             }
                         }
                     }
@@ -227,7 +227,7 @@ namespace ODataProvider
             if (ticket == null)
             {
                 object[] args = new object[] { table.GetName() };
-                throw ErrorFactory2.e("ExecuteException", "The procedure '{0}' does not exist.", args);
+                throw ErrorFactory2.Create("ExecuteException", "The procedure '{0}' does not exist.", args);
             }
             NameValueStore values = new NameValueStore();
             if (this.w != null)

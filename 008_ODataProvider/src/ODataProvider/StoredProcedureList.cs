@@ -52,13 +52,13 @@ namespace ODataProvider
         protected internal override void ThrowInvalidIndex(int a)
         {
             object[] args = new object[] { a };
-            throw new CompileException("SqlException", ErrorFactory2.c("Invalid procedure index [{0}].", args));
+            throw new CompileException("SqlException", ErrorFactory2.Format("Invalid procedure index [{0}].", args));
         }
 
         protected internal override void ThrowInvalidName(string a)
         {
             object[] args = new object[] { a };
-            throw new CompileException("SqlException", ErrorFactory2.c("Invalid procedure name '{0}'", args));
+            throw new CompileException("SqlException", ErrorFactory2.Format("Invalid procedure name '{0}'", args));
         }
 
         /// <summary>

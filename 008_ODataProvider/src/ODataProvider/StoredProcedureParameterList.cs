@@ -190,10 +190,10 @@ namespace ODataProvider
             if (this.e() > 0)
             {
                 object[] args = new object[] { a, this.GetProcedureName2(0) };
-                throw new CompileException("SqlException", ErrorFactory2.c("Invalid parameter index [{0}] for procedure '{1}'.", args));
+                throw new CompileException("SqlException", ErrorFactory2.Format("Invalid parameter index [{0}] for procedure '{1}'.", args));
             }
             object[] objArray2 = new object[] { a };
-            throw new CompileException("SqlException", ErrorFactory2.c("Invalid parameter index [{0}].", objArray2));
+            throw new CompileException("SqlException", ErrorFactory2.Format("Invalid parameter index [{0}].", objArray2));
         }
 
         protected internal override void ThrowInvalidName(string a)
@@ -201,10 +201,10 @@ namespace ODataProvider
             if (this.e() > 0)
             {
                 object[] args = new object[] { a, this.GetProcedureName2(0) };
-                throw new CompileException("SqlException", ErrorFactory2.c("Invalid parameter name '{0}' for procedure '{1}'", args));
+                throw new CompileException("SqlException", ErrorFactory2.Format("Invalid parameter name '{0}' for procedure '{1}'", args));
             }
             object[] objArray2 = new object[] { a };
-            throw new CompileException("SqlException", ErrorFactory2.c("Invalid parameter name '{0}'.", objArray2));
+            throw new CompileException("SqlException", ErrorFactory2.Format("Invalid parameter name '{0}'.", objArray2));
         }
     }
 }

@@ -185,12 +185,12 @@ namespace ODataProvider
 		
 		protected internal override void ThrowInvalidIndex(int index)
 		{
-			throw new CompileException("SqlException", ErrorFactory2.c("Invalid table index [{0}].", new object[] { index }));
+			throw new CompileException("SqlException", ErrorFactory2.Format("Invalid table index [{0}].", new object[] { index }));
 		}
 		
 		protected internal override void ThrowInvalidTableName(string name)
 		{
-			throw new CompileException("SqlException", ErrorFactory2.c("Invalid table name '{0}'", new object[] { name }));
+			throw new CompileException("SqlException", ErrorFactory2.Format("Invalid table name '{0}'", new object[] { name }));
 		}
 	}
 }

@@ -395,7 +395,7 @@ namespace ODataProvider
 				// into a table that lacks the column.
 				if (!objBulkInfo.b(2))
 				{
-					throw ErrorFactory2.e("", "Unable to cache data. The table schema has been modified.");
+					throw ErrorFactory2.Create("", "Unable to cache data. The table schema has been modified.");
 				}
 				try
 				{
@@ -973,7 +973,7 @@ namespace ODataProvider
 			{
 				if(!objBulkInfo.b(2))
 				{
-					throw ErrorFactory2.e("", "Unable to cache data. The table schema has been modified.");
+					throw ErrorFactory2.Create("", "Unable to cache data. The table schema has been modified.");
 				}
 				objCloneCacheList.Y(objColumnInfo);
 			}

@@ -110,7 +110,7 @@ namespace ODataProvider
          }
 
          // The error is stored rather than thrown, and it is raised later by FlushEntries.
-         exception = ErrorFactory2.e("500", "Invalid markup. Expected xml or json, but instead found [{0}].", this.PayloadFormat);
+         exception = ErrorFactory2.Create("500", "Invalid markup. Expected xml or json, but instead found [{0}].", this.PayloadFormat);
       }
 
       public string GetFeedMarkup()

@@ -29,7 +29,7 @@ namespace ODataProvider
 			// Checked only when r is set and the statement holds an UPSERT.
 			if (r && !azl.NF(ProviderCapability.UPSERT) && t.GetUpsert() != null)
 			{
-				throw ErrorFactory2.e("UpsertStatement", "The provider does not allow the {0} operation.", "UPSERT");
+				throw ErrorFactory2.Create("UpsertStatement", "The provider does not allow the {0} operation.", "UPSERT");
 			}
 		}
 		/// <summary>

@@ -321,7 +321,7 @@ namespace ODataProvider {
 			// A markup type that has been set but does not contain "xml" is rejected before any
 			// parsing.
 			if (expectedRoot != null && !expectedRoot.Contains("xml")) {
-				throw ErrorFactory2.e("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[] { expectedRoot });
+				throw ErrorFactory2.Create("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[] { expectedRoot });
 			}
 			try {
 				xmlReader.WriteChars(buffer, offset, count);
@@ -330,7 +330,7 @@ namespace ODataProvider {
 				// Parser errors that mention invalid XML are rephrased for the caller. Other
 				// errors are wrapped with the same code.
 				if (StringHelper.GetMessage(ex).Contains("Invalid XML")) {
-					throw ErrorFactory2.e("500", "{0} Expected xml, but could not parse the response.", new object[] { StringHelper.GetMessage(ex) });
+					throw ErrorFactory2.Create("500", "{0} Expected xml, but could not parse the response.", new object[] { StringHelper.GetMessage(ex) });
 				}
 				else {
 					throw new CompileException("500", StringHelper.GetMessage(ex));
@@ -346,14 +346,14 @@ namespace ODataProvider {
 			ThrowParseError();
 
 			if (expectedRoot != null && !expectedRoot.Contains("xml")) {
-				throw ErrorFactory2.e("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[] { expectedRoot });
+				throw ErrorFactory2.Create("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[] { expectedRoot });
 			}
 			try {
 				xmlReader.SetValue(xml);
 			}
 			catch (Exception ex) {
 				if (StringHelper.GetMessage(ex).Contains("Invalid XML")) {
-					throw ErrorFactory2.e("500", "{0} Expected xml, but could not parse the response.", new object[] { StringHelper.GetMessage(ex) });
+					throw ErrorFactory2.Create("500", "{0} Expected xml, but could not parse the response.", new object[] { StringHelper.GetMessage(ex) });
 				}
 				else {
 					throw new CompileException("500", StringHelper.GetMessage(ex));

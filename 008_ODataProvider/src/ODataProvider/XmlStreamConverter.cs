@@ -93,13 +93,13 @@ namespace ODataProvider {
 			this.ThrowIfError();
 			// A null content type skips the check. Any type containing "xml" is accepted.
 			if (this.contentType != null && this.contentType.Contains("xml") == false) {
-				throw ErrorFactory2.e("500", "Invalid XML markup. Expected xml, but instead found [{0}].", this.contentType);
+				throw ErrorFactory2.Create("500", "Invalid XML markup. Expected xml, but instead found [{0}].", this.contentType);
 			}
 			try {
 				this.parser.SetValue(markup);
 			} catch (System.Exception ex) {
 				if (StringHelper.GetMessage(ex).Contains("Invalid XML")) {
-					throw ErrorFactory2.e("500", "{0} Expected xml, but could not parse the response.", StringHelper.GetMessage(ex));
+					throw ErrorFactory2.Create("500", "{0} Expected xml, but could not parse the response.", StringHelper.GetMessage(ex));
 				}
 				throw new CompileException("500", StringHelper.GetMessage(ex));
 			}
