@@ -8,22 +8,16 @@ namespace ODataProvider
 		public ErrorFormatter(string message) : base(message) { }
 
 		/// <summary>The error's message (that of its cause where it has none).</summary>
-		public static string X(Exception error)
+		public static string GetMessage(Exception error)
 		{
 			if (error == null) return "";
 			string message = error.Message;
-			if (StringHelper.GD(message) && error.InnerException != null) return X(error.InnerException);
+			if (StringHelper.GD(message) && error.InnerException != null) return GetMessage(error.InnerException);
 			return message;
 		}
 
 		/// <summary>The error's message.</summary>
-		public static string W(Exception error) { return X(error); }
-
-		/// <summary>The error's message.</summary>
-		public static string GetMessage(Exception error) { return X(error); }
-
-		/// <summary>The error's message.</summary>
-		public static string Describe(Exception error) { return X(error); }
+		public static string Describe(Exception error) { return GetMessage(error); }
 	}
 
 	/// <summary>The data connection's log and message texts, with their values filled in.</summary>

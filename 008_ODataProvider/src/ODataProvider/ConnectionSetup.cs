@@ -323,7 +323,7 @@ namespace ODataProvider {
         }
         result = values;
       } catch (Exception ex) {
-        throw ErrorMessages.CreateError("SharePoint Exception", ErrorFormatter.X(ex), new string[0]);
+        throw ErrorMessages.CreateError("SharePoint Exception", ErrorFormatter.GetMessage(ex), new string[0]);
       }
       return result;
     }
@@ -393,7 +393,7 @@ namespace ODataProvider {
         try {
           columnsAndTypes = connectionInfo.i(tempTable);
         } catch (Exception ex) {
-          throw new CompileException("", ErrorFormatter.X(ex));
+          throw new CompileException("", ErrorFormatter.GetMessage(ex));
         }
         try {
           TableInfoList tables = new TableInfoList(this.Connection.GetTables(null, null, null));
@@ -403,7 +403,7 @@ namespace ODataProvider {
             listName = tables.GetExtraInfo6(listName, "internaltablename");
           }
         } catch (Exception ex) {
-          throw ErrorMessages.CreateError("SharePoint Exception", ErrorFormatter.X(ex), new string[0]);
+          throw ErrorMessages.CreateError("SharePoint Exception", ErrorFormatter.GetMessage(ex), new string[0]);
         }
         this.RequestData.AI("List", listName);
         this.RequestData.AI("ItemCount",string.Concat(columnsAndTypes.Length));
@@ -476,7 +476,7 @@ namespace ODataProvider {
       try {
         connectionInfo.q(definition);
       } catch (Exception ex) {
-        throw new CompileException("", ErrorFormatter.X(ex));
+        throw new CompileException("", ErrorFormatter.GetMessage(ex));
       }
       string strSoapResponse = ((PropertyBag)responses.vS(0)).m("soapresponse");
       this.PendingErrors.Clear();
@@ -532,7 +532,7 @@ namespace ODataProvider {
         try {
           connectionInfo.b("LastResultInfo", resultRow);
         } catch (Exception ex) {
-          throw new CompileException("", ErrorFormatter.X(ex));
+          throw new CompileException("", ErrorFormatter.GetMessage(ex));
         }
       }
     }
@@ -552,7 +552,7 @@ namespace ODataProvider {
           columnMap.s(columnName.ToLower(), value);
         }
       } catch (Exception ex) {
-        throw ErrorMessages.CreateError("SharePoint Exception", ErrorFormatter.X(ex), new string[0]);
+        throw ErrorMessages.CreateError("SharePoint Exception", ErrorFormatter.GetMessage(ex), new string[0]);
       }
       return columnMap;
     }
@@ -629,7 +629,7 @@ namespace ODataProvider {
         args.SetContextValue("query", SqlParser.Parse(sqlBuilder.Build()));
         ((BusItemCaller)args).CallWithInput((ConnectionCommandBase)new ListUpdateOperation(), request);
       } catch (Exception ex) {
-        throw ErrorMessages.CreateError("SharePoint Exception", ErrorFormatter.X(ex), new string[0]);
+        throw ErrorMessages.CreateError("SharePoint Exception", ErrorFormatter.GetMessage(ex), new string[0]);
       }
     }
       

@@ -102,7 +102,7 @@ namespace ODataProvider {
                     // throws.
                     rows = StringHelper.GD(sourceTable) ? null : connectionInfo.i(sourceTable);
                 } catch (Exception ex) {
-                    throw new ClientException(ErrorFormatter.X(ex));
+                    throw new ClientException(ErrorFormatter.GetMessage(ex));
                 }
 
                 EventQueue keyValuesList = new EventQueue();
@@ -194,7 +194,7 @@ namespace ODataProvider {
                     connectionInfo.d("LastResultInfo");
                     connectionInfo.q(resultColumns);
                 } catch (Exception ex) {
-                    throw new ClientException(ErrorFormatter.X(ex));
+                    throw new ClientException(ErrorFormatter.GetMessage(ex));
                 }
 
                 int resultIndex = 0;
@@ -222,7 +222,7 @@ namespace ODataProvider {
                     try {
                         connectionInfo.b("LastResultInfo", resultRow);
                     } catch (Exception ex) {
-                        throw new CompileException("", ErrorFormatter.X(ex));
+                        throw new CompileException("", ErrorFormatter.GetMessage(ex));
                     }
 
                     resultIndex++;
@@ -233,7 +233,7 @@ namespace ODataProvider {
                     // failure earlier leaves it in place.
                     connectionInfo.d(sourceTable);
                 } catch (Exception ex) {
-                    throw new CompileException("", ErrorFormatter.X(ex));
+                    throw new CompileException("", ErrorFormatter.GetMessage(ex));
                 }
             }
         }

@@ -64,7 +64,7 @@ namespace ODataProvider {
 						t = StringHelper.GD(ScriptHost.bya) || entry.EventName.ToLower().Equals(ScriptHost.bya.ToLower());
 						if (!t) {
 							PropertyBag error = new PropertyBag();
-							error.AU("message", "Exception caused when trying to execute the event " + entry.EventName + ".\n" + ErrorFormatter.X(e));
+							error.AU("message", "Exception caused when trying to execute the event " + entry.EventName + ".\n" + ErrorFormatter.GetMessage(e));
 							error.AU("script", entry.EventName);
 							error.AU("type", "error");
 							error.AU("timestamp", TimeHelper.e());

@@ -96,7 +96,7 @@ namespace ODataProvider {
 					skip = StringHelper.GD(ScriptHost.bya) || eventName.ToLower().Equals(ScriptHost.bya.ToLower());
 					if (!skip) {
 						PropertyBag error = new PropertyBag();
-						error.AU("message", "Exception caused when trying to execute the event " + eventName + ".\n" + ErrorFormatter.X(ex));
+						error.AU("message", "Exception caused when trying to execute the event " + eventName + ".\n" + ErrorFormatter.GetMessage(ex));
 						error.AU("script", eventName);
 						error.AU("type", "error");
 						error.AU("timestamp", TimeHelper.e());

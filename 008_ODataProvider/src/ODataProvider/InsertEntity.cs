@@ -51,7 +51,7 @@ namespace ODataProvider {
             try {
                 rows = StringHelper.GD(sourceTable) ? null : connectionInfo.i(sourceTable);
             } catch (Exception ex) {
-                throw new ClientException(ErrorFormatter.X(ex));
+                throw new ClientException(ErrorFormatter.GetMessage(ex));
             }
 
             flag = rows.Length > 0;
@@ -129,7 +129,7 @@ namespace ODataProvider {
             } catch (Exception ex) {
                 // Here a failure to recreate LastResultInfo raises a CompileException, where the
                 // delete path raises a ClientException.
-                throw new CompileException("", ErrorFormatter.X(ex));
+                throw new CompileException("", ErrorFormatter.GetMessage(ex));
             }
 
             int resultIndex = 0;
@@ -153,7 +153,7 @@ namespace ODataProvider {
                 try {
                     connectionInfo.b("LastResultInfo", resultRow);
                 } catch (Exception ex) {
-                    throw new CompileException("", ErrorFormatter.X(ex));
+                    throw new CompileException("", ErrorFormatter.GetMessage(ex));
                 }
 
                 resultIndex++;
@@ -162,7 +162,7 @@ namespace ODataProvider {
             try {
                 connectionInfo.d(sourceTable);
             } catch (Exception ex) {
-                throw new CompileException("", ErrorFormatter.X(ex));
+                throw new CompileException("", ErrorFormatter.GetMessage(ex));
             }
         }
         public string GetServiceInfo() {

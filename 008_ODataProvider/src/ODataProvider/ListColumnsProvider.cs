@@ -35,7 +35,7 @@ namespace ODataProvider
             }
             catch (System.Exception k)
             {
-                throw ErrorMessages.CreateError("SharePoint Exception", ErrorFormatter.X(k), new object[0]);
+                throw ErrorMessages.CreateError("SharePoint Exception", ErrorFormatter.GetMessage(k), new object[0]);
             }
             v = !StringHelper.GD(RequestData.Dk("list"));
             if (!v)

@@ -77,7 +77,7 @@ namespace ODataProvider {
           result = connectionInfo.i(sourceTblName);
         }
       } catch (Exception ex) {
-        throw new ClientException(ErrorFormatter.X(ex));
+        throw new ClientException(ErrorFormatter.GetMessage(ex));
       }
 
       //Build the batch
@@ -178,7 +178,7 @@ namespace ODataProvider {
         connectionInfo.d("LastResultInfo");
         connectionInfo.q(identColumns);
       } catch (Exception ex) {
-        throw new ClientException(ErrorFormatter.X(ex));
+        throw new ClientException(ErrorFormatter.GetMessage(ex));
       }
       for (int i = 0; i < results.Length; i++) {
         NameValueStore idents = (NameValueStore)batchArray.vJ(i);
@@ -195,14 +195,14 @@ namespace ODataProvider {
         try {
           connectionInfo.b("LastResultInfo", resultRow);
         } catch (Exception ex) {
-          throw new CompileException("", ErrorFormatter.X(ex));
+          throw new CompileException("", ErrorFormatter.GetMessage(ex));
         }
       }
 
       try {
         connectionInfo.d(sourceTblName);
       } catch (Exception ex) {
-        throw new CompileException("", ErrorFormatter.X(ex));
+        throw new CompileException("", ErrorFormatter.GetMessage(ex));
       }
     }
 

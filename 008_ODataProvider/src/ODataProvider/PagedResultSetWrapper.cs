@@ -146,7 +146,7 @@ namespace ODataProvider
             }
             catch (Exception ex)
             {
-                throw new CompileException("WrapperResultSet", ErrorFormatter.X(ex), ex);
+                throw new CompileException("WrapperResultSet", ErrorFormatter.GetMessage(ex), ex);
             }
         }
 
@@ -174,7 +174,7 @@ namespace ODataProvider
             }
             catch (Exception ex)
             {
-                throw new CompileException("WrapperResultSet", ErrorFormatter.X(ex), ex);
+                throw new CompileException("WrapperResultSet", ErrorFormatter.GetMessage(ex), ex);
             }
         }
 
@@ -206,7 +206,7 @@ namespace ODataProvider
             }
             catch (Exception ex)
             {
-                throw new CompileException("WrapperResultSet", ErrorFormatter.X(ex), ex);
+                throw new CompileException("WrapperResultSet", ErrorFormatter.GetMessage(ex), ex);
             }
         }
 
@@ -221,7 +221,7 @@ namespace ODataProvider
             }
             catch (Exception ex)
             {
-                throw new CompileException("WrapperResultSet", ErrorFormatter.X(ex), ex);
+                throw new CompileException("WrapperResultSet", ErrorFormatter.GetMessage(ex), ex);
             }
         }
 
@@ -483,7 +483,7 @@ namespace ODataProvider
                     }
                     catch (Exception ex)
                     {
-                        throw new CompileException("WrapperResultSet", ErrorFormatter.X(ex), ex);
+                        throw new CompileException("WrapperResultSet", ErrorFormatter.GetMessage(ex), ex);
                     }
                 }
                 else
@@ -557,11 +557,11 @@ namespace ODataProvider
                                 flag = logger == null;
                                 if (!flag)
                                 {
-                                    logger.Log(0, "", "Error: " + ErrorFormatter.X(ex));
+                                    logger.Log(0, "", "Error: " + ErrorFormatter.GetMessage(ex));
                                 }
                             }
 
-                            throw new CompileException("WrapperResultSet", ErrorFormatter.X(ex), ex);
+                            throw new CompileException("WrapperResultSet", ErrorFormatter.GetMessage(ex), ex);
                         }
 
                         try
@@ -593,7 +593,7 @@ namespace ODataProvider
                                     flag = logger == null;
                                     if (!flag)
                                     {
-                                        logger.Log(0, "", "Error: " + ErrorFormatter.X(ex));
+                                        logger.Log(0, "", "Error: " + ErrorFormatter.GetMessage(ex));
                                     }
                                 }
 
@@ -741,7 +741,7 @@ namespace ODataProvider
                 }
                 catch (Exception ex)
                 {
-                    throw new CompileException("WrapperResultSet", ErrorFormatter.X(ex), ex);
+                    throw new CompileException("WrapperResultSet", ErrorFormatter.GetMessage(ex), ex);
                 }
             }
 

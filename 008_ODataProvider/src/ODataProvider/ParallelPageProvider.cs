@@ -294,7 +294,7 @@ namespace ODataProvider {
 		} catch (Exception r2) {
 			RemoveInFlight(p);
 			LogError(r2);
-			throw new CompileException("", ErrorFormatter.X(r2), r2);
+			throw new CompileException("", ErrorFormatter.GetMessage(r2), r2);
 		}
 	}
 	private void LogError(Exception p) {

@@ -196,7 +196,7 @@ namespace ODataProvider
 					throw;
 				}
 
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 			hideConnectionString = this.GetBoolProperty("HideConnectionStringInLog", false);
 			maskSensitive = this.GetBoolProperty("MaskSensitiveConnectionProperties", true);
@@ -230,7 +230,7 @@ namespace ODataProvider
 			catch (Exception ex)
 			{
 				WriteLog("Failed to close SharePoint connection. " + StringHelper.GetMessage(ex), 1);
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 
 			WriteLog(LogMessages.O("Closed {0} connection.", "SharePoint"), 1);
@@ -259,7 +259,7 @@ namespace ODataProvider
 				{
 					throw;
 				}
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 		}
 
@@ -389,7 +389,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 		}
 
@@ -411,7 +411,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 		}
 
@@ -432,7 +432,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 		}
 
@@ -448,7 +448,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 		}
 
@@ -472,7 +472,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 		}
 
@@ -489,7 +489,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 		}
 
@@ -769,7 +769,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 		}
 
@@ -782,7 +782,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 		}
 
@@ -795,7 +795,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 		}
 
@@ -808,7 +808,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 		}
 
@@ -1324,7 +1324,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 		}
 
@@ -1344,7 +1344,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 		}
 
@@ -1377,7 +1377,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 		}
 
@@ -1634,7 +1634,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 		}
 
@@ -1650,7 +1650,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 		}
 
@@ -2115,7 +2115,7 @@ namespace ODataProvider
 				{
 					throw;
 				}
-				throw new CompileException("", ErrorFormatter.X(ex), ex);
+				throw new CompileException("", ErrorFormatter.GetMessage(ex), ex);
 			}
 
 			long finished = ArrayHelper.CurrentTimeMillis();
@@ -3344,7 +3344,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 			return scopes;
 		}

@@ -83,7 +83,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				throw (ErrorMessages.CreateError("SharePoint Exception", ExceptionMessages.X(ex), new object[0]));
+				throw (ErrorMessages.CreateError("SharePoint Exception", ExceptionMessages.GetMessage(ex), new object[0]));
 			}
 			
 			if ((StringHelper.GD(RequestData.Dk("list"))))
@@ -145,7 +145,7 @@ namespace ODataProvider
 				}
 				catch (Exception ex)
 				{
-					throw (ErrorMessages.CreateError("SharePoint Exception", ExceptionMessages.X(ex), new object[0]));
+					throw (ErrorMessages.CreateError("SharePoint Exception", ExceptionMessages.GetMessage(ex), new object[0]));
 				}
 				
 				try
@@ -176,7 +176,7 @@ namespace ODataProvider
 				}
 				catch (Exception ex)
 				{
-					throw (ErrorMessages.CreateError("SharePoint Exception", ExceptionMessages.X(ex), new object[0]));
+					throw (ErrorMessages.CreateError("SharePoint Exception", ExceptionMessages.GetMessage(ex), new object[0]));
 				}
 				/// # Additional query options.
 				if ((!StringHelper.GD(context.GetVariable("QueryOptions"))))
@@ -548,7 +548,7 @@ namespace ODataProvider
 				}
 				catch (Exception ex)
 				{
-					throw (ErrorMessages.CreateError("SharePoint Exception", ExceptionMessages.X(ex), new object[0]));
+					throw (ErrorMessages.CreateError("SharePoint Exception", ExceptionMessages.GetMessage(ex), new object[0]));
 				}
 				RequestData.AI("list", internalTableName);
 				/// Get Column Names.
@@ -594,7 +594,7 @@ namespace ODataProvider
 				}
 				catch (Exception ex)
 				{
-					throw (ErrorMessages.CreateError("SharePoint Exception", ExceptionMessages.X(ex), new object[0]));
+					throw (ErrorMessages.CreateError("SharePoint Exception", ExceptionMessages.GetMessage(ex), new object[0]));
 				}
 				RequestData.AI("itemid", itemId);
 				((BusItemCaller)context).CallWithInput(new UpdateListItem(), RequestData);

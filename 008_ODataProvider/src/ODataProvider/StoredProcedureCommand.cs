@@ -48,7 +48,7 @@ namespace ODataProvider
                 }
                 catch (Exception exception)
                 {
-                    throw new CompileException("StoredProcedureStatement", ErrorFormatter.X(exception), exception);
+                    throw new CompileException("StoredProcedureStatement", ErrorFormatter.GetMessage(exception), exception);
                 }
             }
             return this.CachedParameters;

@@ -32,7 +32,7 @@ namespace ODataProvider
                 {
                     if (this.logger != null)
                     {
-                        this.logger.Log(4, "", ErrorFormatter.X(exception));
+                        this.logger.Log(4, "", ErrorFormatter.GetMessage(exception));
                     }
                 }
             }

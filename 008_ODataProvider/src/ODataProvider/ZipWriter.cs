@@ -578,7 +578,7 @@ namespace ODataProvider
 								}
 								catch (System.Security.Cryptography.CryptographicException ex)
 								{
-									throw new ErrorFormatter(301, "Error computing hash:" + ErrorFormatter.X(ex));
+									throw new ErrorFormatter(301, "Error computing hash:" + ErrorFormatter.GetMessage(ex));
 								}
 							}
 							writer.UU(buffer, 0, count);
@@ -594,7 +594,7 @@ namespace ODataProvider
 							}
 							catch (System.Security.Cryptography.CryptographicException ex)
 							{
-								throw new ErrorFormatter(301, "Error computing hash:" + ErrorFormatter.X(ex));
+								throw new ErrorFormatter(301, "Error computing hash:" + ErrorFormatter.GetMessage(ex));
 							}
 							header.h(hash.Hash);
 						}
@@ -853,7 +853,7 @@ namespace ODataProvider
 						throw;
 					}
 					string msEx = ex.GetType().Name;
-					string msg = "Unknown exception type (" + msEx + "): " + ErrorFormatter.X(ex);
+					string msg = "Unknown exception type (" + msEx + "): " + ErrorFormatter.GetMessage(ex);
 					throw new ErrorFormatter(700, msg);
 				}
 			}
