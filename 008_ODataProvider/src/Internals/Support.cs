@@ -24,7 +24,7 @@ namespace ODataProvider
 	internal static class LogMessages
 	{
 		/// <summary>The format with the values filled in.</summary>
-		public static string O(string format, params object[] values) { return values == null || values.Length == 0 ? format : string.Format(format, values); }
+		public static string Format(string format, params object[] values) { return values == null || values.Length == 0 ? format : string.Format(format, values); }
 	}
 
 	/// <summary>Array copies and the clock the provider times its calls with.</summary>

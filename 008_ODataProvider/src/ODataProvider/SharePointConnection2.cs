@@ -201,12 +201,12 @@ namespace ODataProvider
 			hideConnectionString = this.GetBoolProperty("HideConnectionStringInLog", false);
 			maskSensitive = this.GetBoolProperty("MaskSensitiveConnectionProperties", true);
 
-			message.vQ(LogMessages.O("Opened {0} connection. Version: {1}.", "SharePoint", "19.0.7285.0"));
+			message.vQ(LogMessages.Format("Opened {0} connection. Version: {1}.", "SharePoint", "19.0.7285.0"));
 
-			if (!StringHelper.GD(edition)) message.vQ(" ").vQ(LogMessages.O("Edition: [{0}].", edition));
+			if (!StringHelper.GD(edition)) message.vQ(" ").vQ(LogMessages.Format("Edition: [{0}].", edition));
 
 			WriteLog(message.ToString(), 1);
-			WriteLog(LogMessages.O("Connection String: {0}", (hideConnectionString ? "***connection string masked***" : this.BuildConnectionString(false, maskSensitive))), 1);
+			WriteLog(LogMessages.Format("Connection String: {0}", (hideConnectionString ? "***connection string masked***" : this.BuildConnectionString(false, maskSensitive))), 1);
 
 			if (this.GetBoolProperty("ConnectOnOpen", false))
 			{
@@ -233,7 +233,7 @@ namespace ODataProvider
 				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 
-			WriteLog(LogMessages.O("Closed {0} connection.", "SharePoint"), 1);
+			WriteLog(LogMessages.Format("Closed {0} connection.", "SharePoint"), 1);
 
 			if (logger != null)
 			{
@@ -3624,7 +3624,7 @@ namespace ODataProvider
 
 			public override EvdeFen.Sql.CatalogInfo[] GetCatalogs()
 			{
-				owner.WriteLog(LogMessages.O("Executing catalog query."), 2);
+				owner.WriteLog(LogMessages.Format("Executing catalog query."), 2);
 				long started = ArrayHelper.CurrentTimeMillis();
 				EvdeFen.Sql.CatalogInfo[] catalogs;
 				long finished;
@@ -3645,9 +3645,9 @@ namespace ODataProvider
 					finished = ArrayHelper.CurrentTimeMillis();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed catalog query,"),
+						LogMessages.Format("Executed catalog query,"),
 						" ",
-						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.Format("Success: {0} results ({1} ms).", new object[2]
 						{
 							(catalogs == null) ? 0 : catalogs.Length,
 							finished - started
@@ -3658,9 +3658,9 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed catalog query,"),
+						LogMessages.Format("Executed catalog query,"),
 						" ",
-						LogMessages.O("Error: {0}", new object[1]
+						LogMessages.Format("Error: {0}", new object[1]
 						{
 							StringHelper.GetMessage(ex)
 						})
@@ -3673,7 +3673,7 @@ namespace ODataProvider
 
 			public override EvdeFen.Sql.SchemaInfo[] GetSchemas(string catalog)
 			{
-				owner.WriteLog(LogMessages.O("Executing schema query: [{0}].", new object[1]
+				owner.WriteLog(LogMessages.Format("Executing schema query: [{0}].", new object[1]
 				{
 					(catalog == null) ? "<NULL>" : catalog
 				}), 2);
@@ -3723,12 +3723,12 @@ namespace ODataProvider
 					finished = ArrayHelper.CurrentTimeMillis();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed schema query: [{0}],", new object[1]
+						LogMessages.Format("Executed schema query: [{0}],", new object[1]
 						{
 							(catalog == null) ? "<NULL>" : catalog
 						}),
 						" ",
-						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.Format("Success: {0} results ({1} ms).", new object[2]
 						{
 							(schemas == null) ? 0 : schemas.Length,
 							finished - started
@@ -3739,12 +3739,12 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed schema query: [{0}],", new object[1]
+						LogMessages.Format("Executed schema query: [{0}],", new object[1]
 						{
 							(catalog == null) ? "<NULL>" : catalog
 						}),
 						" ",
-						LogMessages.O("Error: {0}", new object[1]
+						LogMessages.Format("Error: {0}", new object[1]
 						{
 							StringHelper.GetMessage(ex)
 						})
@@ -3757,7 +3757,7 @@ namespace ODataProvider
 
 			public override EvdeFen.Sql.TableInfo[] GetTables(string catalog, string schema, string table)
 			{
-				owner.WriteLog(LogMessages.O("Executing table schema query: [{0}].", new object[1]
+				owner.WriteLog(LogMessages.Format("Executing table schema query: [{0}].", new object[1]
 				{
 					(table == null) ? "<NULL>" : table
 				}), 2);
@@ -3770,12 +3770,12 @@ namespace ODataProvider
 					finished = ArrayHelper.CurrentTimeMillis();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed table schema query: Table: [{0}],", new object[1]
+						LogMessages.Format("Executed table schema query: Table: [{0}],", new object[1]
 						{
 							(table == null) ? "<NULL>" : table
 						}),
 						" ",
-						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.Format("Success: {0} results ({1} ms).", new object[2]
 						{
 							(tables == null) ? 0 : tables.Length,
 							finished - started
@@ -3786,12 +3786,12 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed table schema query: Table: [{0}],", new object[1]
+						LogMessages.Format("Executed table schema query: Table: [{0}],", new object[1]
 						{
 							(table == null) ? "<NULL>" : table
 						}),
 						" ",
-						LogMessages.O("Error: {0}", new object[1]
+						LogMessages.Format("Error: {0}", new object[1]
 						{
 							StringHelper.GetMessage(ex)
 						})
@@ -3804,7 +3804,7 @@ namespace ODataProvider
 
 			public TableInfo[] ListTablesLogged(string catalog, string schema, string table, string[] tableTypes)
 			{
-				owner.WriteLog(LogMessages.O("Executing table schema query: [{0}].", new object[1]
+				owner.WriteLog(LogMessages.Format("Executing table schema query: [{0}].", new object[1]
 				{
 					(table == null) ? "<NULL>" : table
 				}), 2);
@@ -3817,12 +3817,12 @@ namespace ODataProvider
 					finished = ArrayHelper.CurrentTimeMillis();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed table schema query: Table: [{0}],", new object[1]
+						LogMessages.Format("Executed table schema query: Table: [{0}],", new object[1]
 						{
 							(table == null) ? "<NULL>" : table
 						}),
 						" ",
-						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.Format("Success: {0} results ({1} ms).", new object[2]
 						{
 							(tables == null) ? 0 : tables.Length,
 							finished - started
@@ -3833,12 +3833,12 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed table schema query: Table: [{0}],", new object[1]
+						LogMessages.Format("Executed table schema query: Table: [{0}],", new object[1]
 						{
 							(table == null) ? "<NULL>" : table
 						}),
 						" ",
-						LogMessages.O("Error: {0}", new object[1]
+						LogMessages.Format("Error: {0}", new object[1]
 						{
 							StringHelper.GetMessage(ex)
 						})
@@ -3851,7 +3851,7 @@ namespace ODataProvider
 
 			public override EvdeFen.Sql.TableInfo[] GetViews(string catalog, string schema, string view)
 			{
-				owner.WriteLog(LogMessages.O("Executing view schema query: [{0}].", new object[1]
+				owner.WriteLog(LogMessages.Format("Executing view schema query: [{0}].", new object[1]
 				{
 					(view == null) ? "<NULL>" : view
 				}), 2);
@@ -3869,12 +3869,12 @@ namespace ODataProvider
 					finished = ArrayHelper.CurrentTimeMillis();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed view schema query: [{0}],", new object[1]
+						LogMessages.Format("Executed view schema query: [{0}],", new object[1]
 						{
 							(view == null) ? "<NULL>" : view
 						}),
 						" ",
-						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.Format("Success: {0} results ({1} ms).", new object[2]
 						{
 							(views == null) ? 0 : views.Length,
 							finished - started
@@ -3885,12 +3885,12 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed view schema query: [{0}],", new object[1]
+						LogMessages.Format("Executed view schema query: [{0}],", new object[1]
 						{
 							(view == null) ? "<NULL>" : view
 						}),
 						" ",
-						LogMessages.O("Error: {0}", new object[1]
+						LogMessages.Format("Error: {0}", new object[1]
 						{
 							StringHelper.GetMessage(ex)
 						})
@@ -3903,7 +3903,7 @@ namespace ODataProvider
 
 			public override EvdeFen.Sql.ColumnInfo[] GetColumns(string catalog, string schema, string table)
 			{
-				owner.WriteLog(LogMessages.O("Executing column schema query: [{0}].", new object[1]
+				owner.WriteLog(LogMessages.Format("Executing column schema query: [{0}].", new object[1]
 				{
 					(table == null) ? "<NULL>" : table
 				}), 2);
@@ -3978,12 +3978,12 @@ namespace ODataProvider
 					finished = ArrayHelper.CurrentTimeMillis();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed column schema query: [{0}],", new object[1]
+						LogMessages.Format("Executed column schema query: [{0}],", new object[1]
 						{
 							(table == null) ? "<NULL>" : table
 						}),
 						" ",
-						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.Format("Success: {0} results ({1} ms).", new object[2]
 						{
 							(columns == null) ? 0 : columns.Length,
 							finished - started
@@ -3994,12 +3994,12 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed column schema query: [{0}],", new object[1]
+						LogMessages.Format("Executed column schema query: [{0}],", new object[1]
 						{
 							(table == null) ? "<NULL>" : table
 						}),
 						" ",
-						LogMessages.O("Error: {0}", new object[1]
+						LogMessages.Format("Error: {0}", new object[1]
 						{
 							StringHelper.GetMessage(ex)
 						})
@@ -4012,7 +4012,7 @@ namespace ODataProvider
 
 			public override EvdeFen.Sql.SpInfo[] GetProcedures(string catalog, string schema, string procedure)
 			{
-				owner.WriteLog(LogMessages.O("Executing procedure schema query: [{0}],", new object[1]
+				owner.WriteLog(LogMessages.Format("Executing procedure schema query: [{0}],", new object[1]
 				{
 					(procedure == null) ? "<NULL>" : procedure
 				}), 2);
@@ -4064,12 +4064,12 @@ namespace ODataProvider
 					finished = ArrayHelper.CurrentTimeMillis();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed procedure schema query: [{0}],", new object[1]
+						LogMessages.Format("Executed procedure schema query: [{0}],", new object[1]
 						{
 							(procedure == null) ? "<NULL>" : procedure
 						}),
 						" ",
-						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.Format("Success: {0} results ({1} ms).", new object[2]
 						{
 							(procedures == null) ? 0 : procedures.Length,
 							finished - started
@@ -4080,12 +4080,12 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed procedure schema query: [{0}],", new object[1]
+						LogMessages.Format("Executed procedure schema query: [{0}],", new object[1]
 						{
 							(procedure == null) ? "<NULL>" : procedure
 						}),
 						" ",
-						LogMessages.O("Error: {0}", new object[1]
+						LogMessages.Format("Error: {0}", new object[1]
 						{
 							StringHelper.GetMessage(ex)
 						})
@@ -4098,7 +4098,7 @@ namespace ODataProvider
 
 			public override EvdeFen.Sql.SpParameterInfo[] GetProcedureParameters(string catalog, string schema, string procedure)
 			{
-				owner.WriteLog(LogMessages.O("Executing procedure parameters schema query: [{0}],", new object[1]
+				owner.WriteLog(LogMessages.Format("Executing procedure parameters schema query: [{0}],", new object[1]
 				{
 					(procedure == null) ? "<NULL>" : procedure
 				}), 2);
@@ -4152,12 +4152,12 @@ namespace ODataProvider
 					finished = ArrayHelper.CurrentTimeMillis();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed procedure parameters schema query: [{0}].", new object[1]
+						LogMessages.Format("Executed procedure parameters schema query: [{0}].", new object[1]
 						{
 							(procedure == null) ? "<NULL>" : procedure
 						}),
 						" ",
-						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.Format("Success: {0} results ({1} ms).", new object[2]
 						{
 							(parameters == null) ? 0 : parameters.Length,
 							finished - started
@@ -4168,12 +4168,12 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed procedure parameters schema query: [{0}].", new object[1]
+						LogMessages.Format("Executed procedure parameters schema query: [{0}].", new object[1]
 						{
 							(procedure == null) ? "<NULL>" : procedure
 						}),
 						" ",
-						LogMessages.O("Error: {0}", new object[1]
+						LogMessages.Format("Error: {0}", new object[1]
 						{
 							StringHelper.GetMessage(ex)
 						})
@@ -4186,7 +4186,7 @@ namespace ODataProvider
 
 			public override IndexInfo[] GetIndexes(string catalog, string schema, string table)
 			{
-				owner.WriteLog(LogMessages.O("Executing indexes schema query: [{0}].", new object[1]
+				owner.WriteLog(LogMessages.Format("Executing indexes schema query: [{0}].", new object[1]
 				{
 					(table == null) ? "<NULL>" : table
 				}), 2);
@@ -4240,12 +4240,12 @@ namespace ODataProvider
 					finished = ArrayHelper.CurrentTimeMillis();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed indexes schema query: [{0}],", new object[1]
+						LogMessages.Format("Executed indexes schema query: [{0}],", new object[1]
 						{
 							(table == null) ? "<NULL>" : table
 						}),
 						" ",
-						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.Format("Success: {0} results ({1} ms).", new object[2]
 						{
 							(indexes == null) ? 0 : indexes.Length,
 							finished - started
@@ -4256,12 +4256,12 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed indexes schema query: [{0}],", new object[1]
+						LogMessages.Format("Executed indexes schema query: [{0}],", new object[1]
 						{
 							(table == null) ? "<NULL>" : table
 						}),
 						" ",
-						LogMessages.O("Error: {0}", new object[1]
+						LogMessages.Format("Error: {0}", new object[1]
 						{
 							StringHelper.GetMessage(ex)
 						})
