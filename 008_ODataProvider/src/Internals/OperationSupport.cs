@@ -28,7 +28,7 @@ namespace ODataProvider
 		public static string UrlDecode(string text) { return text == null ? null : Uri.UnescapeDataString(text.Replace("+", " ")); }
 
 		/// <summary>The text as an integer, 0 when it is not one.</summary>
-		public static int ToInt(string text) { return (int)BooleanParser.m(text); }
+		public static int ToInt(string text) { return (int)BooleanParser.ParseLong(text); }
 
 		/// <summary>
 		/// Whether the provider runs on Google App Engine, where the operations must send through the

@@ -283,7 +283,7 @@ namespace ODataProvider
             }
             if (valueType.Equals("boolean"))
             {
-                return BooleanParser.e(value) ? "1" : "0";
+                return BooleanParser.IsTrue(value) ? "1" : "0";
             }
             return value;
         }

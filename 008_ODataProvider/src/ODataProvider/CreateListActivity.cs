@@ -17,7 +17,7 @@ var listName=args.DL("list");
 try {
 // The template name is mapped to its numeric id before the list is created, so an unknown name
 // fails here, before any property is set.
-writer.u(listName,args.DL("description"),BooleanParser.m(SharePointConnectionBuilder.GetListTemplateId(args.DL("template"))));
+writer.u(listName,args.DL("description"),BooleanParser.ParseLong(SharePointConnectionBuilder.GetListTemplateId(args.DL("template"))));
 SharePointConnectionBuilder.LogDiagnosticsGc(args, writer);
 // Each property is sent only when its input is non-empty, so unset inputs keep the server defaults
 // for the new list.

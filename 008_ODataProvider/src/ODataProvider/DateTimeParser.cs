@@ -78,16 +78,16 @@ namespace ODataProvider
 	internal static class BooleanParser
 	{
 		/// <summary>The text as a whole number, 0 when it is empty or not a number.</summary>
-		public static long m(string text)
+		public static long ParseLong(string text)
 		{
 			double value;
 			return double.TryParse((text ?? "").Trim(), NumberStyles.Float, CultureInfo.InvariantCulture, out value) ? (long)value : 0;
 		}
 
 		/// <summary>Whether the text means true ("true", "1", "yes", "on"; case ignored).</summary>
-		public static bool e(string text) { return StringHelper.ToBool(text, false); }
+		public static bool IsTrue(string text) { return StringHelper.ToBool(text, false); }
 
 		/// <summary>The text as a whole number (an error when it is none).</summary>
-		public static int c(string text) { return int.Parse(text.Trim(), System.Globalization.CultureInfo.InvariantCulture); }
+		public static int ParseInt(string text) { return int.Parse(text.Trim(), System.Globalization.CultureInfo.InvariantCulture); }
 	}
 }

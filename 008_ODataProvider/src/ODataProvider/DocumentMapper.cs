@@ -760,7 +760,7 @@ public void SetConfig(string d){
 	n = !g[0].ToLower().Equals("defaultoutputall");
 	if(!n){
 		try {
-			this.defaultOutputAll = BooleanParser.e(g[1]);
+			this.defaultOutputAll = BooleanParser.IsTrue(g[1]);
 		}
 		catch (CompileException) 
 		{

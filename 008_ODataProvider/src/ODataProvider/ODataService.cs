@@ -425,7 +425,7 @@ namespace ODataProvider {
 			bool useeTags = true;
 
 			if (!StringHelper.GD(Context.DL("useetags"))) {
-				useeTags = BooleanParser.e(Context.DL("useetags"));
+				useeTags = BooleanParser.IsTrue(Context.DL("useetags"));
 			}
 
 			// ETags are on by default; without a stored etag, If-Match "*" is sent, which matches
@@ -511,7 +511,7 @@ namespace ODataProvider {
 			bool useeTags = true;
 
 			if (!StringHelper.GD(Context.DL("useetags"))) {
-				useeTags = BooleanParser.e(Context.DL("useetags"));
+				useeTags = BooleanParser.IsTrue(Context.DL("useetags"));
 			}
 
 			if (useeTags) {

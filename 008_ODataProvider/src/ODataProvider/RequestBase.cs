@@ -205,7 +205,7 @@ internal abstract class RequestBase : ProtocolBase
 			}
 			else
 			{
-				FollowRedirects = BooleanParser.e(args.DL("followredirects"));
+				FollowRedirects = BooleanParser.IsTrue(args.DL("followredirects"));
 			}
 			IfModifiedSince = args.DL("ifmodifiedsince");
 			ContentType = args.DL("contenttype");

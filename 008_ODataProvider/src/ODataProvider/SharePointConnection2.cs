@@ -1034,7 +1034,7 @@ namespace ODataProvider
 			try
 			{
 				// A missing or unparsable Timeout keeps 15.
-				timeout = BooleanParser.c(GetConnectionProperty("Timeout"));
+				timeout = BooleanParser.ParseInt(GetConnectionProperty("Timeout"));
 			}
 			catch (Exception) {
 			}

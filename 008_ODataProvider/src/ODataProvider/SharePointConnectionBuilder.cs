@@ -8,7 +8,7 @@ namespace ODataProvider
     public static void WriteBaseOptions(CommandArguments args, DocumentBatch client)
     {
       client.Js(ODataProvider.SharePointConnectionBuilder.AppendSubsite(args.DL("siteurl"), args.DL("_subsite")));
-      client.Jr((int)ODataProvider.BooleanParser.m(args.DL("timeout")));
+      client.Jr((int)ODataProvider.BooleanParser.ParseLong(args.DL("timeout")));
       client.JX(args.DL("user"));
       client.W(args.DL("password"));
       string ssoDomain = args.DL("ssodomain");
@@ -144,7 +144,7 @@ namespace ODataProvider
       {
         client.s();
         client.b(args.DL("firewall_server"));
-        client.Y((int)ODataProvider.BooleanParser.m(args.DL("firewall_port")));
+        client.Y((int)ODataProvider.BooleanParser.ParseLong(args.DL("firewall_port")));
         client.c(args.DL("firewall_user"));
         client.i(args.DL("firewall_password"));
         firewallType = args.DL("firewall_type").ToUpper();
@@ -176,7 +176,7 @@ namespace ODataProvider
       {
         client.X();
         client.q(args.DL("proxy_server"));
-        client.P((int)ODataProvider.BooleanParser.m(args.DL("proxy_port")));
+        client.P((int)ODataProvider.BooleanParser.ParseLong(args.DL("proxy_port")));
         client.Z(args.DL("proxy_user"));
         client.u(args.DL("proxy_password"));
         client.a(ODataProvider.SharePointConnectionBuilder.GetProxySslType(args));
@@ -273,7 +273,7 @@ namespace ODataProvider
     public static void WriteOptionsPrefixed(CommandArguments args, DirectoryBatch client)
     {
       client.pq(ODataProvider.SharePointConnectionBuilder.AppendSubsite(args.DL("siteurl"), args.DL("_subsite")));
-      client.pu((int)ODataProvider.BooleanParser.m(args.DL("timeout")));
+      client.pu((int)ODataProvider.BooleanParser.ParseLong(args.DL("timeout")));
       client.pl(args.DL("user"));
       client.X(args.DL("password"));
       string ssoDomain = args.DL("ssodomain");
@@ -409,7 +409,7 @@ namespace ODataProvider
       {
         client.s();
         client.Y(args.DL("firewall_server"));
-        client.u((int)ODataProvider.BooleanParser.m(args.DL("firewall_port")));
+        client.u((int)ODataProvider.BooleanParser.ParseLong(args.DL("firewall_port")));
         client.q(args.DL("firewall_user"));
         client.a(args.DL("firewall_password"));
         firewallType = args.DL("firewall_type").ToUpper();
@@ -441,7 +441,7 @@ namespace ODataProvider
       {
         client.c();
         client.pn(args.DL("proxy_server"));
-        client.pW((int)ODataProvider.BooleanParser.m(args.DL("proxy_port")));
+        client.pW((int)ODataProvider.BooleanParser.ParseLong(args.DL("proxy_port")));
         client.pY(args.DL("proxy_user"));
         client.pS(args.DL("proxy_password"));
         client.pB(ODataProvider.SharePointConnectionBuilder.GetProxySslType(args));
@@ -538,7 +538,7 @@ namespace ODataProvider
     public static void WriteOptionsPublic(CommandArguments args, IOptionWriterPublic client)
     {
       client.Pg(ODataProvider.SharePointConnectionBuilder.AppendSubsite(args.DL("siteurl"), args.DL("_subsite")));
-      client.Pi((int)ODataProvider.BooleanParser.m(args.DL("timeout")));
+      client.Pi((int)ODataProvider.BooleanParser.ParseLong(args.DL("timeout")));
       client.PR(args.DL("user"));
       client.Pt(args.DL("password"));
       string ssoDomain = args.DL("ssodomain");
@@ -674,7 +674,7 @@ namespace ODataProvider
       {
         client.Y();
         client.F(args.DL("firewall_server"));
-        client.O((int)ODataProvider.BooleanParser.m(args.DL("firewall_port")));
+        client.O((int)ODataProvider.BooleanParser.ParseLong(args.DL("firewall_port")));
         client.s(args.DL("firewall_user"));
         client.W(args.DL("firewall_password"));
         firewallType = args.DL("firewall_type").ToUpper();
@@ -706,7 +706,7 @@ namespace ODataProvider
       {
         client.h();
         client.PA(args.DL("proxy_server"));
-        client.PW((int)ODataProvider.BooleanParser.m(args.DL("proxy_port")));
+        client.PW((int)ODataProvider.BooleanParser.ParseLong(args.DL("proxy_port")));
         client.Ps(args.DL("proxy_user"));
         client.PF(args.DL("proxy_password"));
         client.PO(ODataProvider.SharePointConnectionBuilder.GetProxySslType(args));
@@ -804,7 +804,7 @@ namespace ODataProvider
     public static void WriteOptionsGc(CommandArguments args, IOptionWriterGc client)
     {
       client.Gy(ODataProvider.SharePointConnectionBuilder.AppendSubsite(args.DL("siteurl"), args.DL("_subsite")));
-      client.GQ((int)ODataProvider.BooleanParser.m(args.DL("timeout")));
+      client.GQ((int)ODataProvider.BooleanParser.ParseLong(args.DL("timeout")));
       client.Gt(args.DL("user"));
       client.GG(args.DL("password"));
       string ssoDomain = args.DL("ssodomain");
@@ -939,7 +939,7 @@ namespace ODataProvider
       {
         client.q();
         client.j(args.DL("firewall_server"));
-        client.Z((int)ODataProvider.BooleanParser.m(args.DL("firewall_port")));
+        client.Z((int)ODataProvider.BooleanParser.ParseLong(args.DL("firewall_port")));
         client.GH(args.DL("firewall_user"));
         client.N(args.DL("firewall_password"));
         firewallType = args.DL("firewall_type").ToUpper();
@@ -971,7 +971,7 @@ namespace ODataProvider
       {
         client.h();
         client.Ge(args.DL("proxy_server"));
-        client.Gf((int)ODataProvider.BooleanParser.m(args.DL("proxy_port")));
+        client.Gf((int)ODataProvider.BooleanParser.ParseLong(args.DL("proxy_port")));
         client.Gw(args.DL("proxy_user"));
         client.GR(args.DL("proxy_password"));
         client.Gl(ODataProvider.SharePointConnectionBuilder.GetProxySslType(args));
@@ -1076,7 +1076,7 @@ namespace ODataProvider
     public static void WriteOptionsBy(CommandArguments args, IOptionWriterBy client)
     {
       client.BJ(ODataProvider.SharePointConnectionBuilder.AppendSubsite(args.DL("siteurl"), args.DL("_subsite")));
-      client.Bv((int)ODataProvider.BooleanParser.m(args.DL("timeout")));
+      client.Bv((int)ODataProvider.BooleanParser.ParseLong(args.DL("timeout")));
       client.BS(args.DL("user"));
       client.BE(args.DL("password"));
       string ssoDomain = args.DL("ssodomain");
@@ -1211,7 +1211,7 @@ namespace ODataProvider
       {
         client.a();
         client.Rz(args.DL("firewall_server"));
-        client.Bx((int)ODataProvider.BooleanParser.m(args.DL("firewall_port")));
+        client.Bx((int)ODataProvider.BooleanParser.ParseLong(args.DL("firewall_port")));
         client.BU(args.DL("firewall_user"));
         client.Bw(args.DL("firewall_password"));
         firewallType = args.DL("firewall_type").ToUpper();
@@ -1243,7 +1243,7 @@ namespace ODataProvider
       {
         client.c();
         client.BH(args.DL("proxy_server"));
-        client.BI((int)ODataProvider.BooleanParser.m(args.DL("proxy_port")));
+        client.BI((int)ODataProvider.BooleanParser.ParseLong(args.DL("proxy_port")));
         client.BD(args.DL("proxy_user"));
         client.BC(args.DL("proxy_password"));
         client.BQ(ODataProvider.SharePointConnectionBuilder.GetProxySslType(args));
@@ -1331,7 +1331,7 @@ namespace ODataProvider
     public static void WriteOptionsJs(CommandArguments args, IOptionWriterJs client)
     {
       client.Z(ODataProvider.SharePointConnectionBuilder.AppendSubsite(args.DL("siteurl"), args.DL("_subsite")));
-      client.a((int)ODataProvider.BooleanParser.m(args.DL("timeout")));
+      client.a((int)ODataProvider.BooleanParser.ParseLong(args.DL("timeout")));
       client.Jr(args.DL("user"));
       client.c(args.DL("password"));
       string ssoDomain = args.DL("ssodomain");
@@ -1466,7 +1466,7 @@ namespace ODataProvider
       {
         client.m();
         client.X(args.DL("firewall_server"));
-        client.i((int)ODataProvider.BooleanParser.m(args.DL("firewall_port")));
+        client.i((int)ODataProvider.BooleanParser.ParseLong(args.DL("firewall_port")));
         client.Y(args.DL("firewall_user"));
         client.b(args.DL("firewall_password"));
         firewallType = args.DL("firewall_type").ToUpper();
@@ -1498,7 +1498,7 @@ namespace ODataProvider
       {
         client.c();
         client.u(args.DL("proxy_server"));
-        client.m((int)ODataProvider.BooleanParser.m(args.DL("proxy_port")));
+        client.m((int)ODataProvider.BooleanParser.ParseLong(args.DL("proxy_port")));
         client.q(args.DL("proxy_user"));
         client.T(args.DL("proxy_password"));
         client.P(ODataProvider.SharePointConnectionBuilder.GetProxySslType(args));
