@@ -34,10 +34,10 @@ namespace ODataProvider
 		/// Whether the provider runs on Google App Engine, where the operations must send through the
 		/// platform's HTTP client and the file operations are refused (as their messages say). It doesn't.
 		/// </summary>
-		public static bool b() { return false; }
+		public static bool IsGoogleAppEngine() { return false; }
 
 		// The names the list item listing (ListItemsActivity) calls these by.
-		public static bool usePlatformHttpClient() { return b(); }
+		public static bool usePlatformHttpClient() { return IsGoogleAppEngine(); }
 		public static void preparePlatformHttpClient(CommandArguments args, object listener) { UL(args, listener); }
 		public static string toText(string value) { return value ?? ""; }
 		public static int toInt(string value) { return ToInt(value); }

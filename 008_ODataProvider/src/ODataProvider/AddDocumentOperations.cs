@@ -10,7 +10,7 @@ namespace ODataProvider{
 			this.context = a;
 			DocumentBatch enclosure = new DocumentBatch(this);
 			SharePointConnectionBuilder.WriteBaseOptions(a, enclosure);
-			bool flag = StringHelper.b();
+			bool flag = StringHelper.IsGoogleAppEngine();
 			if (flag)
 			{
 				StringHelper.UL(a, null);
@@ -129,7 +129,7 @@ namespace ODataProvider{
 			this.context = a;
 			DocumentBatch enclosure = new DocumentBatch(this);
 			SharePointConnectionBuilder.WriteBaseOptions(a, enclosure);
-			bool flag = StringHelper.b();
+			bool flag = StringHelper.IsGoogleAppEngine();
 			if (flag)
 			{
 				StringHelper.UL(a, null);

@@ -11,7 +11,7 @@ public void Execute(CommandArguments args) {
 context=args;
 batch=new DirectoryBatch();
 SharePointConnectionBuilder.WriteOptionsPrefixed(args,batch);
-if(StringHelper.b()){
+if(StringHelper.IsGoogleAppEngine()){
 StringHelper.UL(args,null);
 batch.pv("UsePlatformHTTPClient=true");
 }

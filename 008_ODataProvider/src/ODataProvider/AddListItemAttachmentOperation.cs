@@ -9,7 +9,7 @@ namespace ODataProvider{
 			this.context = a;
 			IOptionWriterPublic enclosure = new IOptionWriterPublic(this);
 			SharePointConnectionBuilder.WriteOptionsPublic(a, enclosure);
-			bool flag = StringHelper.b();
+			bool flag = StringHelper.IsGoogleAppEngine();
 			if (flag)
 			{
 				StringHelper.UL(a, null);

@@ -10,7 +10,7 @@ public void Execute(CommandArguments args){
 context=args;
 batch=new DirectoryBatch(this);
 SharePointConnectionBuilder.WriteOptionsPrefixed(args,batch);
-if(StringHelper.b()){
+if(StringHelper.IsGoogleAppEngine()){
 StringHelper.UL(args,null);
 batch.pv("UsePlatformHTTPClient=true");
 }

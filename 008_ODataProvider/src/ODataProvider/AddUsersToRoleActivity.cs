@@ -10,7 +10,7 @@ public void Execute(CommandArguments args) {
 context=args;
 this.batch=new DirectoryBatch(this);
 SharePointConnectionBuilder.WriteOptionsPrefixed(args,this.batch);
-if(StringHelper.b()){
+if(StringHelper.IsGoogleAppEngine()){
 StringHelper.UL(args,null);
 this.batch.pv("UsePlatformHTTPClient=true");
 }

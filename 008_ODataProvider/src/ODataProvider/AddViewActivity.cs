@@ -9,7 +9,7 @@ public void Execute(CommandArguments args) {
 context=args;
 IOptionWriterBy writer=new IOptionWriterBy(this);
 SharePointConnectionBuilder.WriteOptionsBy(args,writer);
-if(StringHelper.b()){
+if(StringHelper.IsGoogleAppEngine()){
 StringHelper.UL(args,null);
 writer.By("UsePlatformHTTPClient=true");
 }

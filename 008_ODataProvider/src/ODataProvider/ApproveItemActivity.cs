@@ -9,7 +9,7 @@ public void Execute(CommandArguments args) {
 context=args;
 IOptionWriterPublic writer=new IOptionWriterPublic(this);
 SharePointConnectionBuilder.WriteOptionsPublic(args,writer);
-if(StringHelper.b()){
+if(StringHelper.IsGoogleAppEngine()){
 StringHelper.UL(args,null);
 writer.Pe("UsePlatformHTTPClient=true");
 }

@@ -9,7 +9,7 @@ public void Execute(CommandArguments args) {
 context=args;
 DocumentBatch batch=new DocumentBatch(this);
 SharePointConnectionBuilder.WriteBaseOptions(args,batch);
-if(StringHelper.b()){
+if(StringHelper.IsGoogleAppEngine()){
 StringHelper.UL(args,null);
 batch.JP("UsePlatformHTTPClient=true");
 }

@@ -20,9 +20,9 @@ private CommandArguments context;
             DocumentBatch batch = new DocumentBatch(this);
             SharePointConnectionBuilder.WriteBaseOptions(args, batch);
 
-            // When StringHelper.b() is true, the batch is switched to the platform HTTP client
+            // When StringHelper.IsGoogleAppEngine() is true, the batch is switched to the platform HTTP client
             // before any request is made.
-            bool onPlatform = StringHelper.b();
+            bool onPlatform = StringHelper.IsGoogleAppEngine();
             if (onPlatform)
             {
                 StringHelper.UL(args, null);

@@ -88,7 +88,7 @@ namespace ODataProvider
 		public ColumnResolver l(string tableName, bool includeAll, string pseudoColumns)
 		{
 			ColumnResolver result = new ColumnResolver();
-			string[] named = StringHelper.b(pseudoColumns, true, ",", true);
+			string[] named = StringHelper.Split(pseudoColumns, true, ",", true);
 			foreach (ColumnInfo column in this.g)
 			{
 				bool keep = includeAll || !column.GetIsHidden();

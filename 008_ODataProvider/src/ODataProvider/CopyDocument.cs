@@ -20,8 +20,8 @@ namespace ODataProvider
             this.context = args;
             DocumentBatch batch = new DocumentBatch(this);
             SharePointConnectionBuilder.WriteBaseOptions(args, batch);
-            // Refused up front when StringHelper.b() is true, before any request is sent.
-            if (StringHelper.b())
+            // Refused up front when StringHelper.IsGoogleAppEngine() is true, before any request is sent.
+            if (StringHelper.IsGoogleAppEngine())
                 throw ErrorMessages.CreateError("SharePointException", "This operation is not supported in the GAE platform.", new object[0]);
             try
             {

@@ -9,7 +9,7 @@ public void Execute(CommandArguments args) {
 context=args;
 IOptionWriterGc writer=new IOptionWriterGc(this);
 SharePointConnectionBuilder.WriteOptionsGc(args,writer);
-if(StringHelper.b()){
+if(StringHelper.IsGoogleAppEngine()){
 StringHelper.UL(args,null);
 writer.Gc("UsePlatformHTTPClient=true");
 }

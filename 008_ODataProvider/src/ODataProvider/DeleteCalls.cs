@@ -13,7 +13,7 @@ namespace ODataProvider
 		public void Execute(CommandArguments args)
 		{
 			context = args;
-			if (StringHelper.b())
+			if (StringHelper.IsGoogleAppEngine())
 			{
 				StringHelper.UL(args, null);
 			}

@@ -15,7 +15,7 @@ namespace ODataProvider
 			context = args;
 			IOptionWriterPublic request = new IOptionWriterPublic(this);
 			SharePointConnectionBuilder.WriteOptionsPublic(args, request);
-			if (StringHelper.b())
+			if (StringHelper.IsGoogleAppEngine())
 			{
 				StringHelper.UL(args, null);
 				request.Pe("UsePlatformHTTPClient=true");

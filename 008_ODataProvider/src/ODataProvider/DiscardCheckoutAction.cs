@@ -18,7 +18,7 @@ namespace ODataProvider
             // for the request.
             SharePointConnectionBuilder.WriteBaseOptions(args, batch);
 
-            if (StringHelper.b())
+            if (StringHelper.IsGoogleAppEngine())
             {
                 StringHelper.UL(args, null);
                 batch.JP("UsePlatformHTTPClient=true");

@@ -17,7 +17,7 @@ namespace ODataProvider
 
             // Local file output is not possible on this platform, so the command fails before any
             // network work.
-            if (StringHelper.b())
+            if (StringHelper.IsGoogleAppEngine())
             {
                 throw ErrorMessages.CreateError("SharePoint Exception", "This operation is not supported in the GAE platform.", new object[0]);
             }

@@ -17,7 +17,7 @@ namespace ODataProvider
 
             // Saving to the local file system is not supported on this platform, so the command
             // stops at once.
-            if (StringHelper.b())
+            if (StringHelper.IsGoogleAppEngine())
             {
                 throw ErrorMessages.CreateError("SharePoint Exception", "This operation is not supported in the GAE platform.", new object[0]);
             }

@@ -331,7 +331,7 @@ internal class HttpGetCommand:CertificateFilter, ConnectionCommandBase {
 	private NameValueStore headers=new NameValueStore();
 	protected override void ProcessRequest(CommandArguments args)
 	{
-		if(StringHelper.b())
+		if(StringHelper.IsGoogleAppEngine())
 		{
 		StringHelper.UL(args,new string[]{"localfile"});
 		}
@@ -379,7 +379,7 @@ internal class HttpPostCommand:CertificateFilter, ConnectionCommandBase {
 	protected override void ProcessRequest(CommandArguments args)
 	{
 		string method=args.DL("method");
-		if(StringHelper.EqualsIgnoreCase(method,"POST")&&StringHelper.b())
+		if(StringHelper.EqualsIgnoreCase(method,"POST")&&StringHelper.IsGoogleAppEngine())
 		{
 		StringHelper.UL(args,null);
 		}

@@ -887,7 +887,7 @@ namespace ODataProvider {
             }
         }
 
-        string[] lines = StringHelper.b(content, false, lineBreak, false);
+        string[] lines = StringHelper.Split(content, false, lineBreak, false);
         try {
           if (lineBreak.Length > 0) {
               int lineIndex = 0, jumps = 0;
@@ -2370,7 +2370,7 @@ namespace ODataProvider {
       }
       // The status from an error event is kept only when this helper returns false, so it does not
       // always overwrite the HTTP status.
-      if (!StringHelper.b()) {
+      if (!StringHelper.IsGoogleAppEngine()) {
         statusCode = code;
         statusText = text;
       }

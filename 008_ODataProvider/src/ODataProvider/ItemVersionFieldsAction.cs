@@ -19,7 +19,7 @@ namespace ODataProvider
             writer = new IOptionWriterPublic((IJsonStringWriter)this);
             SharePointConnectionBuilder.WriteOptionsPublic(args, writer);
 
-            if (StringHelper.b())
+            if (StringHelper.IsGoogleAppEngine())
             {
                 StringHelper.UL(args, null);
                 writer.Pe("UsePlatformHTTPClient=true");

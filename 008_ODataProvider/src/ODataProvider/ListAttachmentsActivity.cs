@@ -12,7 +12,7 @@ namespace ODataProvider
 			this.rsbevent = rsbevent;
 			IOptionWriterPublic request = new IOptionWriterPublic(this);
 			SharePointConnectionBuilder.WriteOptionsPublic(rsbevent, request);
-			if(StringHelper.b())
+			if(StringHelper.IsGoogleAppEngine())
 			{
 				StringHelper.UL(rsbevent, null);
 				request.Pe("UsePlatformHTTPClient=true");

@@ -24,7 +24,7 @@ namespace ODataProvider
 
             // On this platform the request goes through the platform HTTP client instead of the
             // writer's own transport.
-            if (StringHelper.b())
+            if (StringHelper.IsGoogleAppEngine())
             {
                 StringHelper.UL(args, null);
                 writer.Gc("UsePlatformHTTPClient=true");

@@ -14,7 +14,7 @@ internal class ListFileVersions : ConnectionCommandBase,IJsonFieldWriter {
     SharePointConnectionBuilder.WriteBaseOptions(args,batch);
     // This check comes after the options are written but before any request is made. On the b()
     // platform the command always fails.
-    if (StringHelper.b()) {
+    if (StringHelper.IsGoogleAppEngine()) {
       throw ErrorMessages.CreateError("SharePoint Exception","This operation is not supported in the GAE platform.");
     }
     // The library must be set on the batch before the file's versions are requested.

@@ -25,7 +25,7 @@ namespace ODataProvider
             SharePointConnectionBuilder.WriteOptionsPublic(args, writer);
 
 
-            if (StringHelper.b())
+            if (StringHelper.IsGoogleAppEngine())
             {
                 StringHelper.UL(args, null);
                 writer.Pe("UsePlatformHTTPClient=true");

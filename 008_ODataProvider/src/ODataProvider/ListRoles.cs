@@ -15,7 +15,7 @@ internal class ListRoles : ConnectionCommandBase, IDirectoryListener {
     SharePointConnectionBuilder.WriteOptionsPrefixed(args, batch);
     // When b() holds, the batch is switched to the platform HTTP client before any request is
     // made.
-    if (StringHelper.b()) {
+    if (StringHelper.IsGoogleAppEngine()) {
       StringHelper.UL(args,null);
       batch.pv("UsePlatformHTTPClient=true");
     }

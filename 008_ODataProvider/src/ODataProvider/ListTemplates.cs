@@ -14,7 +14,7 @@ internal class ListTemplates : ConnectionCommandBase,IJsonBulkWriter {
 #pragma warning disable 0618
     SharePointConnectionBuilder.WriteOptionsGc(args, options);
 #pragma warning restore 0618
-    if (StringHelper.b()) {
+    if (StringHelper.IsGoogleAppEngine()) {
       StringHelper.UL(args,null);
       options.Gc("UsePlatformHTTPClient=true");
     }

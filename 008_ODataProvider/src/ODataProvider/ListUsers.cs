@@ -12,7 +12,7 @@ internal class ListUsers : ConnectionCommandBase, IDirectoryListener {
     context = args;
     batch = new DirectoryBatch(this);
     SharePointConnectionBuilder.WriteOptionsPrefixed(args, batch);
-    if (StringHelper.b()) {
+    if (StringHelper.IsGoogleAppEngine()) {
       StringHelper.UL(args,null);
       batch.pv("UsePlatformHTTPClient=true");
     }

@@ -14,7 +14,7 @@ internal class ListViews : ConnectionCommandBase,ListViewSink {
     IOptionWriterBy options;
     options = new IOptionWriterBy(this);
     SharePointConnectionBuilder.WriteOptionsBy(args,options);
-    if (StringHelper.b()) {
+    if (StringHelper.IsGoogleAppEngine()) {
       StringHelper.UL(args,null);
       options.By("UsePlatformHTTPClient=true");
     }

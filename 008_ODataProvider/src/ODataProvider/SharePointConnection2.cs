@@ -1466,7 +1466,7 @@ namespace ODataProvider
 					if (bulkKeywords == null)
 					{
 						StringDictionary<string, bool> keywords = new StringDictionary<string, bool>();
-						string[] supported = StringHelper.b(ConnectionProperties.GetSupportedKeywords(), true, ",", true);
+						string[] supported = StringHelper.Split(ConnectionProperties.GetSupportedKeywords(), true, ",", true);
 						if (supported != null)
 						{
 							foreach (string name in supported)

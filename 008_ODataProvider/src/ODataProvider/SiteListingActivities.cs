@@ -20,7 +20,7 @@ internal class ListGroupsActivity : ConnectionCommandBase, IDirectoryListener {
 			// progress.
 			this.batch = new DirectoryBatch((IDirectoryListener) this);
 			SharePointConnectionBuilder.WriteOptionsPrefixed(args, this.batch);
-			bool skipPlatformClient = !StringHelper.b();
+			bool skipPlatformClient = !StringHelper.IsGoogleAppEngine();
 			if (!skipPlatformClient) {
 				StringHelper.UL(args, null);
 				this.batch.pv("UsePlatformHTTPClient=true");
@@ -155,7 +155,7 @@ internal class ListSiteListsActivity : ConnectionCommandBase, IJsonBulkWriter {
 			this.listType = args.DL("listtype");
 			this.writer = new IOptionWriterGc((IJsonBulkWriter) this);
 			SharePointConnectionBuilder.WriteOptionsGc(args, this.writer);
-			bool skipPlatformClient = !StringHelper.b();
+			bool skipPlatformClient = !StringHelper.IsGoogleAppEngine();
 			if (!skipPlatformClient) {
 				StringHelper.UL(args, null);
 				this.writer.Gc("UsePlatformHTTPClient=true");

@@ -176,11 +176,11 @@ namespace ODataProvider
 		/// <summary>The parts of a text between the separators, trimmed and without empty ones as asked.</summary>
 		public static string[] i(string text, bool trim, char separator, bool skipEmpty, bool unused)
 		{
-			return b(text, trim, separator.ToString(), skipEmpty);
+			return Split(text, trim, separator.ToString(), skipEmpty);
 		}
 
 		/// <summary>The parts of a text between the separators, trimmed and without empty ones as asked.</summary>
-		public static string[] b(string text, bool trim, string separator, bool skipEmpty)
+		public static string[] Split(string text, bool trim, string separator, bool skipEmpty)
 		{
 			System.Collections.Generic.List<string> parts = new System.Collections.Generic.List<string>();
 			if (text != null)

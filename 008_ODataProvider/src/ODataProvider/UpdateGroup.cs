@@ -12,7 +12,7 @@ internal class UpdateGroup : ConnectionCommandBase {
     context = args;
     this.batch = new DirectoryBatch();
     SharePointConnectionBuilder.WriteOptionsPrefixed(args,this.batch);
-    if (StringHelper.b()) {
+    if (StringHelper.IsGoogleAppEngine()) {
       StringHelper.UL(args,null);
       this.batch.pv("UsePlatformHTTPClient=true");
     }

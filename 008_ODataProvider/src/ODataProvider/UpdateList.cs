@@ -13,7 +13,7 @@ namespace ODataProvider
 		{
 			context = args; var request = new IOptionWriterGc((IJsonBulkWriter)this);
 			SharePointConnectionBuilder.WriteOptionsGc(args, request);
-			if (!StringHelper.b())
+			if (!StringHelper.IsGoogleAppEngine())
 			{
 				StringHelper.UL(args, null);
 				request.Gc("UsePlatformHTTPClient=true");

@@ -15,7 +15,7 @@ namespace ODataProvider
 			// the request runs.
 			context = args; var request = new IOptionWriterPublic((IJsonStringWriter)this);
 			SharePointConnectionBuilder.WriteOptionsPublic(args, request);
-			if (!StringHelper.b())
+			if (!StringHelper.IsGoogleAppEngine())
 			{
 				StringHelper.UL(args, null);
 				request.Pe("UsePlatformHTTPClient=true");

@@ -11,7 +11,7 @@ namespace ODataProvider
 		{
 			context = args; request = new DirectoryBatch();
 			SharePointConnectionBuilder.WriteOptionsPrefixed(args, request);
-			if (!StringHelper.b())
+			if (!StringHelper.IsGoogleAppEngine())
 			{
 				StringHelper.UL(args, null);
 				request.pv("UsePlatformHTTPClient=true");

@@ -13,7 +13,7 @@ namespace ODataProvider
 		{
 			context = args; request = new DirectoryBatch((IDirectoryListener)this);
 			SharePointConnectionBuilder.WriteOptionsPrefixed(args, request);
-			if (!StringHelper.b())
+			if (!StringHelper.IsGoogleAppEngine())
 			{
 				StringHelper.UL(args, null);
 				request.pv("UsePlatformHTTPClient=true");

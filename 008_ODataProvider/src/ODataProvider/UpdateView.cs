@@ -12,7 +12,7 @@ namespace ODataProvider
 		{
 			context = args; var request = new IOptionWriterBy((ListViewSink)this);
 			SharePointConnectionBuilder.WriteOptionsBy(args, request);
-			if (!StringHelper.b())
+			if (!StringHelper.IsGoogleAppEngine())
 			{
 				StringHelper.UL(args, null);
 				request.By("UsePlatformHTTPClient=true");

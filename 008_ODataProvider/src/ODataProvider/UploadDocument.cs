@@ -13,7 +13,7 @@ namespace ODataProvider
 		{
 			context = args; var request = new DocumentBatch((IJsonFieldWriter)this);
 			SharePointConnectionBuilder.WriteBaseOptions(args, request);
-			if (!StringHelper.b())
+			if (!StringHelper.IsGoogleAppEngine())
 			{
 				StringHelper.UL(args, null);
 				request.JP("UsePlatformHTTPClient=true");
