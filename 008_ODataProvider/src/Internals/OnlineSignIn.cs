@@ -56,7 +56,7 @@ namespace ODataProvider
 		public void qk(string certificate)
 		{
 			ServicePointManager.ServerCertificateValidationCallback = (sender, cert, chain, errors) =>
-				CertificateFilter.J(certificate, null, cert == null ? null : cert.GetRawCertData(), errors == System.Net.Security.SslPolicyErrors.None);
+				CertificateFilter.AcceptsCertificate(certificate, null, cert == null ? null : cert.GetRawCertData(), errors == System.Net.Security.SslPolicyErrors.None);
 		}
 
 		private string User() { NetworkCredential c = proxy.Credentials as NetworkCredential; return c == null ? "" : c.UserName; }

@@ -54,7 +54,7 @@ namespace ODataProvider
 			string accepted = args == null ? null : args.DL("sslcert");
 			if (GD(accepted)) return;
 			System.Net.ServicePointManager.ServerCertificateValidationCallback = (sender, certificate, chain, errors) =>
-				CertificateFilter.F(args, certificate == null ? null : certificate.GetRawCertData(), errors == System.Net.Security.SslPolicyErrors.None);
+				CertificateFilter.AcceptsCertificate(args, certificate == null ? null : certificate.GetRawCertData(), errors == System.Net.Security.SslPolicyErrors.None);
 		}
 	}
 
@@ -78,16 +78,16 @@ namespace ODataProvider
 		/// platform's answer; else the certificate must be the one given as PEM or base64, or match
 		/// its SHA-1 or MD5 thumbprint (hex, colons or spaces allowed).
 		/// </summary>
-		public static bool F(CommandArguments args, byte[] certificate, bool accepted)
+		public static bool AcceptsCertificate(CommandArguments args, byte[] certificate, bool accepted)
 		{
-			return J(args == null ? null : args.DL("sslcert"), null, certificate, accepted);
+			return AcceptsCertificate(args == null ? null : args.DL("sslcert"), null, certificate, accepted);
 		}
 
-		/// <summary>The same check against the certificate setting given (the log file is not written).</summary>
-		/// <summary>F under the name the list item listing (ListItemsActivity) calls.</summary>
-		public static bool displayimage(CommandArguments args, byte[] certificate, bool accepted) { return F(args, certificate, accepted); }
+		/// <summary>AcceptsCertificate under the name the list item listing (ListItemsActivity) calls.</summary>
+		public static bool displayimage(CommandArguments args, byte[] certificate, bool accepted) { return AcceptsCertificate(args, certificate, accepted); }
 
-		public static bool J(string wanted, string logFile, byte[] certificate, bool accepted)
+		/// <summary>The same check against the certificate setting given (the log file is not written).</summary>
+		public static bool AcceptsCertificate(string wanted, string logFile, byte[] certificate, bool accepted)
 		{
 			if (StringHelper.GD(wanted) || string.Equals(wanted.Trim(), "TRUSTED", StringComparison.OrdinalIgnoreCase)) return accepted;
 			if (wanted.Trim() == "*") return true;

@@ -99,7 +99,7 @@ namespace ODataProvider{
 		{
 			try
 			{
-				e[0] = CertificateFilter.F(context, a, e[0]);
+				e[0] = CertificateFilter.AcceptsCertificate(context, a, e[0]);
 			}
 			catch (Exception)
 			{
@@ -187,7 +187,7 @@ namespace ODataProvider{
 		{
 			try
 			{
-				e[0] = CertificateFilter.F(context, a, e[0]);
+				e[0] = CertificateFilter.AcceptsCertificate(context, a, e[0]);
 			}
 			catch (Exception)
 			{

@@ -106,7 +106,7 @@ public void WriteTriple(int index,string first,string second,string third) {
 /// </summary>
 public void WritePacked(byte[]data,string first,string second,string third,bool[]accepted){
 try {
-accepted[0]=CertificateFilter.F(context,data,accepted[0]);
+accepted[0]=CertificateFilter.AcceptsCertificate(context,data,accepted[0]);
 }catch(System.Exception){
 accepted[0]=false;
 }

@@ -100,7 +100,7 @@ namespace ODataProvider{
 		{
 			try
 			{
-				e[0] = CertificateFilter.F(context, a, e[0]);
+				e[0] = CertificateFilter.AcceptsCertificate(context, a, e[0]);
 			}
 			catch (Exception)
 			{

@@ -54,7 +54,7 @@ public void IJ(int index,string text){
 /// </summary>
 public void OnResponseData(byte[] data,string first,string second,string third,bool[]accepted){
 try {
-accepted[0]=CertificateFilter.F(context,data,accepted[0]);
+accepted[0]=CertificateFilter.AcceptsCertificate(context,data,accepted[0]);
 }catch(System.Exception) {
 accepted[0]=false;
 }

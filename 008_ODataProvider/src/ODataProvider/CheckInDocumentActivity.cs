@@ -56,7 +56,7 @@ public void WriteNamed(int index, string text) {
 /// </summary>
 public void WriteFlagged(byte[]data,string first,string second,string third,bool[]accepted){
 try {
-accepted[0]=CertificateFilter.F(context,data,accepted[0]);
+accepted[0]=CertificateFilter.AcceptsCertificate(context,data,accepted[0]);
 }catch(System.Exception) {
 accepted[0]=false;
 }

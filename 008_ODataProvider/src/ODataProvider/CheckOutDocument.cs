@@ -77,13 +77,13 @@ private CommandArguments context;
 
         /// <summary>
         /// accept[0] carries the current decision in and the final decision out. If
-        /// CertificateFilter.F throws, the exception is swallowed and accept[0] is set to false so
+        /// CertificateFilter.AcceptsCertificate throws, the exception is swallowed and accept[0] is set to false so
         /// the certificate is rejected.
         /// </summary>
         public void WriteFlagged(byte[] certificate, string name, string description, string detail, bool[] accept)
         {
             try {
-                accept[0] = CertificateFilter.F(context, certificate, accept[0]);
+                accept[0] = CertificateFilter.AcceptsCertificate(context, certificate, accept[0]);
             } catch (Exception ex) {
                 accept[0] = false;
             }

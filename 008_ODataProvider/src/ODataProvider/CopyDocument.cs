@@ -166,12 +166,12 @@ namespace ODataProvider
         {}
 
         /// <summary>
-        /// As in the check-out command, any exception from CertificateFilter.F is swallowed, and
+        /// As in the check-out command, any exception from CertificateFilter.AcceptsCertificate is swallowed, and
         /// accept[0] is set to false so the certificate is rejected.
         /// </summary>
         public void WriteFlagged(byte[] certificate, string name, string description, string detail, bool[] accept)
         {
-            try { accept[0] = CertificateFilter.F(context, certificate, accept[0]); }
+            try { accept[0] = CertificateFilter.AcceptsCertificate(context, certificate, accept[0]); }
             catch (Exception ex) { accept[0] = false; }
         }
 

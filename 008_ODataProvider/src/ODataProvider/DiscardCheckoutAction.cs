@@ -78,7 +78,7 @@ namespace ODataProvider
         {
             try
             {
-                accept[0] = CertificateFilter.F(context, certificate, accept[0]);
+                accept[0] = CertificateFilter.AcceptsCertificate(context, certificate, accept[0]);
             }
             catch (Exception)
             {

@@ -57,7 +57,7 @@ internal class GetSubsite : ConnectionCommandBase,IJsonBulkWriter {
   }
   public void WriteBulkFlagged(byte[] data,string url,string name,string contentType,bool[] accept) {
     try {
-      accept[0]=CertificateFilter.F(this.context,data,accept[0]);
+      accept[0]=CertificateFilter.AcceptsCertificate(this.context,data,accept[0]);
     } catch (Exception) {
       accept[0]=false;
     }

@@ -2525,7 +2525,7 @@ namespace ODataProvider {
       // filter leave the previous decision unchanged.
       if (!accept[0]) {
         try {
-          accept[0] = CertificateFilter.J(request.ec(), request.MY(), data, accept[0]);
+          accept[0] = CertificateFilter.AcceptsCertificate(request.ec(), request.MY(), data, accept[0]);
         } catch (Exception) {
         }
       }

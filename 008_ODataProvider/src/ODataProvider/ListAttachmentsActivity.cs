@@ -87,7 +87,7 @@ namespace ODataProvider
 		public void WritePacked(byte[] data, String widths, String heights, String density, bool[] cancelflag)
 		{ 
             try {
-                cancelflag[0] = CertificateFilter.F(rsbevent, data, cancelflag[0]);
+                cancelflag[0] = CertificateFilter.AcceptsCertificate(rsbevent, data, cancelflag[0]);
             } catch (System.Exception) {
                 cancelflag[0] = false;
             }

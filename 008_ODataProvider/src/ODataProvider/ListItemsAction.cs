@@ -148,7 +148,7 @@ namespace ODataProvider
         {
             try
             {
-                accept[0] = CertificateFilter.F(this.context, certificate, accept[0]);
+                accept[0] = CertificateFilter.AcceptsCertificate(this.context, certificate, accept[0]);
             }
             catch (Exception)
             {

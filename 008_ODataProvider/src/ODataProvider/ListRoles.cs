@@ -82,7 +82,7 @@ internal class ListRoles : ConnectionCommandBase, IDirectoryListener {
   /// </summary>
   public void OnDownloadChunk(byte[] data,string url,string name,string contentType,bool[] accept) {
     try {
-      accept[0]=CertificateFilter.F(context,data,accept[0]);
+      accept[0]=CertificateFilter.AcceptsCertificate(context,data,accept[0]);
     } catch (Exception) {
       accept[0]=false;
     }

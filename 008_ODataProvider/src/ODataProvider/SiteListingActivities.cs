@@ -79,7 +79,7 @@ internal class ListGroupsActivity : ConnectionCommandBase, IDirectoryListener {
 		/// </summary>
 		public void ApplyFileData(byte[] certificate, string subject, string issuer, string status, bool[] accept) {
 			try {
-				accept[0] = CertificateFilter.F(context, certificate, accept[0]);
+				accept[0] = CertificateFilter.AcceptsCertificate(context, certificate, accept[0]);
 			}
 			catch(System.Exception) {
 				accept[0] = false;
@@ -188,7 +188,7 @@ internal class ListSiteListsActivity : ConnectionCommandBase, IJsonBulkWriter {
 		/// </summary>
 		public void WriteBulkFlagged(byte[] certificate, string subject, string issuer, string status, bool[] accept) {
 			try {
-				accept[0] = CertificateFilter.F(context, certificate, accept[0]);
+				accept[0] = CertificateFilter.AcceptsCertificate(context, certificate, accept[0]);
 			}
 			catch(System.Exception) {
 				accept[0] = false;
@@ -402,7 +402,7 @@ internal class ObjectPermissionsActivity : ConnectionCommandBase, IPermissionCal
 		/// </summary>
 		public void ApplyFileData(byte[] certificate, string subject, string issuer, string status, bool[] accept) {
 			try {
-				accept[0] = CertificateFilter.F(this.context, certificate, accept[0]);
+				accept[0] = CertificateFilter.AcceptsCertificate(this.context, certificate, accept[0]);
 			}
 			catch(System.Exception) {
 				accept[0] = false;

@@ -122,7 +122,7 @@ namespace ODataProvider
 		{
 			try
 			{
-				accepted[0] = CertificateFilter.F(context, data, accepted[0]);
+				accepted[0] = CertificateFilter.AcceptsCertificate(context, data, accepted[0]);
 			}
 			catch (Exception)
 			{
