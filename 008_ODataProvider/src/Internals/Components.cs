@@ -16,7 +16,7 @@ namespace ODataProvider
 	internal static class CryptoFactory
 	{
 		/// <summary>The asymmetric algorithm of that name (rsa: the platform provider).</summary>
-		public static AsymmetricAlgorithm Jb(string name)
+		public static AsymmetricAlgorithm CreateAsymmetric(string name)
 		{
 			if (string.Equals(name, "rsa", StringComparison.OrdinalIgnoreCase)) return new RSACryptoServiceProvider();
 			AsymmetricAlgorithm algorithm = AsymmetricAlgorithm.Create(name);
@@ -25,7 +25,7 @@ namespace ODataProvider
 		}
 
 		/// <summary>The hash algorithm of that name.</summary>
-		public static HashAlgorithm Jh(string name)
+		public static HashAlgorithm CreateHash(string name)
 		{
 			HashAlgorithm algorithm = HashAlgorithm.Create(name);
 			if (algorithm == null) throw new CryptographicException("Unknown hash algorithm " + name + ".");
@@ -33,7 +33,7 @@ namespace ODataProvider
 		}
 
 		/// <summary>The keyed hash (HMAC) algorithm of that name.</summary>
-		public static KeyedHashAlgorithm JX(string name)
+		public static KeyedHashAlgorithm CreateKeyedHash(string name)
 		{
 			KeyedHashAlgorithm algorithm = KeyedHashAlgorithm.Create(name);
 			if (algorithm == null) throw new CryptographicException("Unknown keyed hash algorithm " + name + ".");
@@ -41,17 +41,17 @@ namespace ODataProvider
 		}
 
 		/// <summary>Sets the key of the keyed hash.</summary>
-		public static void q(KeyedHashAlgorithm algorithm, byte[] key) { algorithm.Key = key; }
+		public static void SetKey(KeyedHashAlgorithm algorithm, byte[] key) { algorithm.Key = key; }
 
 		/// <summary>The key size of the algorithm.</summary>
-		public static int h(AsymmetricAlgorithm algorithm) { return algorithm.KeySize; }
+		public static int GetKeySize(AsymmetricAlgorithm algorithm) { return algorithm.KeySize; }
 
 		/// <summary>The hash the algorithm computed, and its length.</summary>
-		public static byte[] Z(HashAlgorithm hash) { return hash.Hash; }
-		public static int b(HashAlgorithm hash) { return hash.Hash.Length; }
+		public static byte[] GetHash(HashAlgorithm hash) { return hash.Hash; }
+		public static int GetHashLength(HashAlgorithm hash) { return hash.Hash.Length; }
 
 		/// <summary>The integer as four bytes, most significant first.</summary>
-		public static byte[] JZ(int value) { return new byte[] { (byte)(value >> 24), (byte)(value >> 16), (byte)(value >> 8), (byte)value }; }
+		public static byte[] ToBigEndianBytes(int value) { return new byte[] { (byte)(value >> 24), (byte)(value >> 16), (byte)(value >> 8), (byte)value }; }
 	}
 
 	/// <summary>

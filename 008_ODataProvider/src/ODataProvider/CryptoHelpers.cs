@@ -7,7 +7,7 @@ namespace ODataProvider
 
 		public static void SetIntegerBuffer(ByteBuffer num, int value)
 		{
-			num.a(CryptoFactory.JZ(value));
+			num.a(CryptoFactory.ToBigEndianBytes(value));
 		}
 
 		public static void HashBlock(HashAlgorithm md, byte[] amt, int len, bool flag, ByteBuffer ktD)
@@ -18,7 +18,7 @@ namespace ODataProvider
 				if (flag2)
 				{
 					md.TransformFinalBlock(amt, 0, len);
-					ktD.X(CryptoFactory.Z(md), CryptoFactory.b(md));
+					ktD.X(CryptoFactory.GetHash(md), CryptoFactory.GetHashLength(md));
 				}
 				else
 				{
@@ -182,7 +182,7 @@ namespace ODataProvider
 		{
 			try
 			{
-				return CryptoFactory.Jb(alg);
+				return CryptoFactory.CreateAsymmetric(alg);
 			}
 			catch (CryptographicException ex)
 			{

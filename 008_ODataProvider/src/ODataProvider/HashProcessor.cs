@@ -96,11 +96,11 @@ namespace ODataProvider
             bool flag1 = state != 0 && state != 4;
             if (flag1)
             {
-                size = CryptoFactory.b(hmacEngine);
+                size = CryptoFactory.GetHashLength(hmacEngine);
             }
             else
             {
-                size = CryptoFactory.b(HashEngine);
+                size = CryptoFactory.GetHashLength(HashEngine);
             }
             return size;
         }
@@ -188,7 +188,7 @@ namespace ODataProvider
             {
                 try
                 {
-                    CryptoFactory.q(hmacEngine, key.m());
+                    CryptoFactory.SetKey(hmacEngine, key.m());
                 }
                 catch (CryptographicException innerException2)
                 {
@@ -220,13 +220,13 @@ namespace ODataProvider
                     if (flag7)
                     {
                         hmacEngine.TransformFinalBlock(amt, 0, size);
-                        output.W(CryptoFactory.Z(hmacEngine));
+                        output.W(CryptoFactory.GetHash(hmacEngine));
                         state = 3;
                     }
                     else
                     {
                         HashEngine.TransformFinalBlock(amt, 0, size);
-                        output.W(CryptoFactory.Z(HashEngine));
+                        output.W(CryptoFactory.GetHash(HashEngine));
                         state = 4;
                     }
                 }
@@ -352,95 +352,95 @@ namespace ODataProvider
                 switch (algorithm)
                 {
                 case 0:
-                    HashEngine = CryptoFactory.Jh("sha1");
+                    HashEngine = CryptoFactory.CreateHash("sha1");
                     state = 0;
                     break;
                 case 1:
-                    HashEngine = CryptoFactory.Jh("sha224");
+                    HashEngine = CryptoFactory.CreateHash("sha224");
                     state = 0;
                     break;
                 case 2:
-                    HashEngine = CryptoFactory.Jh("sha256");
+                    HashEngine = CryptoFactory.CreateHash("sha256");
                     state = 0;
                     break;
                 case 3:
-                    HashEngine = CryptoFactory.Jh("sha384");
+                    HashEngine = CryptoFactory.CreateHash("sha384");
                     state = 0;
                     break;
                 case 4:
-                    HashEngine = CryptoFactory.Jh("sha512");
+                    HashEngine = CryptoFactory.CreateHash("sha512");
                     state = 0;
                     break;
                 case 21:
-                    HashEngine = CryptoFactory.Jh("SHA512/224");
+                    HashEngine = CryptoFactory.CreateHash("SHA512/224");
                     state = 0;
                     break;
                 case 22:
-                    HashEngine = CryptoFactory.Jh("SHA512/256");
+                    HashEngine = CryptoFactory.CreateHash("SHA512/256");
                     state = 0;
                     break;
                 case 5:
-                    HashEngine = CryptoFactory.Jh("md2");
+                    HashEngine = CryptoFactory.CreateHash("md2");
                     state = 0;
                     break;
                 case 6:
-                    HashEngine = CryptoFactory.Jh("md4");
+                    HashEngine = CryptoFactory.CreateHash("md4");
                     state = 0;
                     break;
                 case 7:
-                    HashEngine = CryptoFactory.Jh("md5");
+                    HashEngine = CryptoFactory.CreateHash("md5");
                     state = 0;
                     break;
                 case 8:
-                    HashEngine = CryptoFactory.Jh("ripemd160");
+                    HashEngine = CryptoFactory.CreateHash("ripemd160");
                     state = 0;
                     break;
                 case 9:
-                    HashEngine = CryptoFactory.Jh("md5sha1");
+                    HashEngine = CryptoFactory.CreateHash("md5sha1");
                     state = 0;
                     break;
                 case 10:
-                    hmacEngine = CryptoFactory.JX("hmacmd5");
+                    hmacEngine = CryptoFactory.CreateKeyedHash("hmacmd5");
                     state = 1;
                     break;
                 case 16:
-                    hmacEngine = CryptoFactory.JX("hmacripemd160");
+                    hmacEngine = CryptoFactory.CreateKeyedHash("hmacripemd160");
                     state = 1;
                     break;
                 case 11:
-                    hmacEngine = CryptoFactory.JX("hmacsha1");
+                    hmacEngine = CryptoFactory.CreateKeyedHash("hmacsha1");
                     state = 1;
                     break;
                 case 12:
-                    hmacEngine = CryptoFactory.JX("hmacsha224");
+                    hmacEngine = CryptoFactory.CreateKeyedHash("hmacsha224");
                     state = 1;
                     break;
                 case 13:
-                    hmacEngine = CryptoFactory.JX("hmacsha256");
+                    hmacEngine = CryptoFactory.CreateKeyedHash("hmacsha256");
                     state = 1;
                     break;
                 case 14:
-                    hmacEngine = CryptoFactory.JX("hmacsha384");
+                    hmacEngine = CryptoFactory.CreateKeyedHash("hmacsha384");
                     state = 1;
                     break;
                 case 15:
-                    hmacEngine = CryptoFactory.JX("hmacsha512");
+                    hmacEngine = CryptoFactory.CreateKeyedHash("hmacsha512");
                     state = 1;
                     break;
                 case 17:
-                    HashEngine = CryptoFactory.Jh("sha3_224");
+                    HashEngine = CryptoFactory.CreateHash("sha3_224");
                     state = 0;
                     break;
                 case 18:
-                    HashEngine = CryptoFactory.Jh("sha3_256");
+                    HashEngine = CryptoFactory.CreateHash("sha3_256");
                     state = 0;
                     break;
                 case 19:
-                    HashEngine = CryptoFactory.Jh("sha3_384");
+                    HashEngine = CryptoFactory.CreateHash("sha3_384");
                     state = 0;
                     break;
                 case 20:
-                    HashEngine = CryptoFactory.Jh("sha3_512");
+                    HashEngine = CryptoFactory.CreateHash("sha3_512");
                     state = 0;
                     break;
                 default:

@@ -18,7 +18,7 @@ namespace ODataProvider
 		{
 			try
 			{
-				return CryptoFactory.h(algorithm);
+				return CryptoFactory.GetKeySize(algorithm);
 			}
 			catch (CryptographicException innerException)
 			{

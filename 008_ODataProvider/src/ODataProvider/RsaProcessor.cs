@@ -445,7 +445,7 @@ namespace ODataProvider
 			OpenStreams();
 			try
 			{
-				HashAlgorithm digest = CryptoFactory.Jh(text);
+				HashAlgorithm digest = CryptoFactory.CreateHash(text);
 				for (;;)
 				{
 					num = InputSource.MJ(array);
