@@ -105,12 +105,12 @@ namespace ODataProvider
 	internal static class DescriptionBuilder
 	{
 		/// <summary>The description elements of the inputs common to the alias's operations (none beyond the schemas the operations add).</summary>
-		public static string a(string alias) { return ""; }
+		public static string CommonInputs(string alias) { return ""; }
 
 		/// <summary>The description elements of a part of the alias's inputs (header:*, cookie:*): none beyond the schemas the operations add.</summary>
-		public static string a(string alias, string part) { return ""; }
+		public static string CommonInputs(string alias, string part) { return ""; }
 
-		public static string build(string alias) { return a(alias); }
+		public static string build(string alias) { return CommonInputs(alias); }
 	}
 
 	/// <summary>The SharePoint Online security cookies kept per site by the online sign-in.</summary>

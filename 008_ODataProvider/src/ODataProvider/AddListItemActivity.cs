@@ -89,7 +89,7 @@ args.Lv("Successfully added items to "+args.DL("list"),null);
 }
 public string GetDescription() {
 return "<mirorel:info desc='Adds an item to a list on a SharePoint site.'>"
-+DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias)
++DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias)
 +SharePointConnectionBuilder.FullInputsSchema
 +SharePointConnectionBuilder.ListInputSchema
 +"<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><input name=name#              desc='The names of the columns to add to the list item.' /><input name=value#             desc='The values of the columns to add to the list item.' /><input name=format#            desc='The format of the field.' def='String'/><input name=subfolder          desc='The subfolder url of the specified list. This must contain the path to the folder which will include the List value. For instance \"/Lists/List1/SubFolder1\".'/><output name=id                desc='ID of the item added.' /><output name=result            desc='Boolean value indicating whether the operation was successful.' /></mirorel:info>";

@@ -44,7 +44,7 @@ SharePointConnectionBuilder.LogDiagnosticsPrefixed(args,batch);
 }
 public string GetDescription() {
 return "<mirorel:info desc='Adds usres to a group on the SharePoint site.'>"
-+DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias)
++DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias)
 +SharePointConnectionBuilder.FullInputsSchema
 +"<input name=loginname#         desc='The login name of the user.' required='true' /><input name=name#              desc='The name of the role to be added.'/><input name=email#             desc='The email address of the user.' /><input name=notes#             desc='Optional notes concerning the user.' /><input name=role               desc='The name of the role to add users to.' required='true' /><input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><output name=name              desc='The name of the role to be added.'/><output name=loginname         desc='The login name of the user.' /><output name=email             desc='The email address of the user.' /><output name=notes             desc='Optional notes concerning the user.' /><output name=role              desc='The name of the role to add users to.' /></mirorel:info>";
 }

@@ -49,7 +49,7 @@ args.Lv("Successfully performing approval item on "+args.DL("list"),null);
 }
 public string GetDescription() {
 return "<mirorel:info desc='Performing approval of an item/folder in a list on a SharePoint site.'>"
-+DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias)
++DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias)
 +SharePointConnectionBuilder.FullInputsSchema
 +SharePointConnectionBuilder.ListInputSchema
 +"<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><input name=itemid            desc='The ID of the item to update. This can be obtained by a previous call to the &apos;ListItems&apos; operation.' required=true /><input name=status            desc='The status of the item to update.' default='Approved' values='Approved,Rejected,Pending' required='true' /><input name=comments          desc='The comments of this approval.' /><output name=result           desc='Boolean value indicating whether the operation was successful.' /></mirorel:info>";

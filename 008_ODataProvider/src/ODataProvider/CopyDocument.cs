@@ -135,7 +135,7 @@ namespace ODataProvider
         public string GetDescription()
         {
             return "<mirorel:info description='Downloads a document from the specified document library.' >" +
-                   DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias) +
+                   DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias) +
                    SharePointConnectionBuilder.FullInputsSchema + SharePointConnectionBuilder.LibraryInputSchema +
                    "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />" +
                    "<input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>" +

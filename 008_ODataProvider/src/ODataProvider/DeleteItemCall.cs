@@ -54,7 +54,7 @@ namespace ODataProvider
 
 		public string GetDescription()
 		{
-			return "<mirorel:info desc='Deletes an item from a list on a SharePoint site.'>" + DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias) + SharePointConnectionBuilder.FullInputsSchema + SharePointConnectionBuilder.ListInputSchema + "<input name=itemid desc='The ID of the item to delete.' required=true /><input name=fileref desc='A reference to the file to delete if deleting items from a document library.' /><output name=result desc='Boolean value indicating whether the operation was successful.' /></mirorel:info>";
+			return "<mirorel:info desc='Deletes an item from a list on a SharePoint site.'>" + DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias) + SharePointConnectionBuilder.FullInputsSchema + SharePointConnectionBuilder.ListInputSchema + "<input name=itemid desc='The ID of the item to delete.' required=true /><input name=fileref desc='A reference to the file to delete if deleting items from a document library.' /><output name=result desc='Boolean value indicating whether the operation was successful.' /></mirorel:info>";
 		}
 
 		public void WriteString(string text) { }

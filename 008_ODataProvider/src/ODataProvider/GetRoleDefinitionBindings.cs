@@ -51,7 +51,7 @@ internal class GetRoleDefinitionBindings : ConnectionCommandBase,IParseListener 
     string t;
     t = ""
 +"<mirorel:info desc='Lists the RoleDefinitions on specified item in the specified the list.'>"
-+DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias)
++DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias)
 +SharePointConnectionBuilder.FullInputsSchema
 +"<input "
 +"name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />"

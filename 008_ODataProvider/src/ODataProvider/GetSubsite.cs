@@ -35,7 +35,7 @@ internal class GetSubsite : ConnectionCommandBase,IJsonBulkWriter {
   } // Execute
   public string GetDescription() {
     string t = "<mirorel:info description='retrive subsite.' >"
-+DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias)
++DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias)
 +SharePointConnectionBuilder.FullInputsSchema
 +"<input "
 +"name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />"

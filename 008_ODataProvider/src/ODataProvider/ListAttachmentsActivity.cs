@@ -58,7 +58,7 @@ namespace ODataProvider
 		protected internal virtual String GetInfoXml()
 		{
 			String info = "<mirorel:info desc='Lists all the items in a list on a SharePoint site.'>" +
-													  DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias) +
+													  DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias) +
 													  SharePointConnectionBuilder.FullInputsSchema +
 													  SharePointConnectionBuilder.ListInputSchema +
 													  "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />" +

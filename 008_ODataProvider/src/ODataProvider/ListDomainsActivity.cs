@@ -35,7 +35,7 @@ SharePointConnectionBuilder.LogDiagnosticsPrefixed(args,batch);
 }
 public string GetDescription() {
 return "<mirorel:info desc='Lists all the domains on a SharePoint site or the domains associated with a specified user.'>"
-+DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias)
++DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias)
 +SharePointConnectionBuilder.FullInputsSchema
 +"<input name=name#               desc='The name of the role to be added.' required='true'/><input name=description#        desc='A description for the role.' /><input name=permissions#        desc='A long representing the permissions for the role.' /><input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><output name=name \t            desc='The name of the role that was added.' /><output name=description        desc='A description for the role.' /><output name=permissions        desc='A long representing the permissions for the role.' /></mirorel:info>";
 }}}

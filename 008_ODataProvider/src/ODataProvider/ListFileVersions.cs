@@ -44,7 +44,7 @@ internal class ListFileVersions : ConnectionCommandBase,IJsonFieldWriter {
   } // Execute
   public string GetDescription() {
     string t = "<mirorel:info desc='Lists all the items of a list on a SharePoint site.'>"
-+DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias)
++DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias)
 +SharePointConnectionBuilder.FullInputsSchema
 +SharePointConnectionBuilder.LibraryInputSchema
 +"<input "

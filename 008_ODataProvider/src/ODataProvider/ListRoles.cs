@@ -45,7 +45,7 @@ internal class ListRoles : ConnectionCommandBase, IDirectoryListener {
     string t;
     t = ""
 +"<mirorel:info desc='Lists all the roles on a SharePoint site or the roles associated with a specified user.'>"
-+DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias)
++DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias)
 +SharePointConnectionBuilder.FullInputsSchema
 +"<input "
 +"name=username            desc='The login name of the user to return roles for.'/>"

@@ -32,7 +32,7 @@ internal class ListTemplates : ConnectionCommandBase,IJsonBulkWriter {
   public string GetDescription() {
     string t;
     t = "<mirorel:info desc='Lists all the templates on a SharePoint site.'>"
-+DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias)
++DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias)
 +SharePointConnectionBuilder.FullInputsSchema
 +"<input "
 +"name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />"

@@ -40,7 +40,7 @@ internal class ListUsers : ConnectionCommandBase, IDirectoryListener {
     string t;
     t = ""
 +"<mirorel:info desc='Lists all the domains on a SharePoint site or the domains associated with a specified user.'>"
-+DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias)
++DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias)
 +SharePointConnectionBuilder.FullInputsSchema
 +"<input "
 +"name=username        desc='The name of the user to return roles for.'/>"

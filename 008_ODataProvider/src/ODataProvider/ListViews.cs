@@ -55,7 +55,7 @@ internal class ListViews : ConnectionCommandBase,ListViewSink {
   } // Execute
   public string GetDescription() {
     string t = "<mirorel:info description='Updates a specified view.' >"
-+DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias)
++DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias)
 +SharePointConnectionBuilder.FullInputsSchema
 +"<input "
 +"name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />"

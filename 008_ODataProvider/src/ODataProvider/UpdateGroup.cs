@@ -69,7 +69,7 @@ internal class UpdateGroup : ConnectionCommandBase {
     string description;
     string[] parts = new string[3];
     parts[0] = "<mirorel:info desc='Adds groups to the SharePoint site.'>";
-    parts[1] = DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias)+SharePointConnectionBuilder.FullInputsSchema;
+    parts[1] = DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias)+SharePointConnectionBuilder.FullInputsSchema;
     parts[2] = "<input "
 +"name=name                desc='The name of the group to be updated.' required='true'/>"
 +"<input "

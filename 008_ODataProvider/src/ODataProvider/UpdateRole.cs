@@ -58,7 +58,7 @@ namespace ODataProvider
 		public string GetDescription()
 		{
 			var info = "<mirorel:info desc='Updates a specified role.'>"
-			         + DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias)
+			         + DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias)
 			         + SharePointConnectionBuilder.FullInputsSchema
 			         + "<input name=name                desc='The name of the role to be updated.' required='true'/>"
 			         + "<input name=newname             desc='The new name of the role if you are changing its name.'/>"

@@ -60,7 +60,7 @@ namespace ODataProvider
 		public string GetDescription()
 		{
 			var info = "<mirorel:info desc='Updates a specified role.'>"
-			         + DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias)
+			         + DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias)
 			         + SharePointConnectionBuilder.FullInputsSchema
 			         + "<input name=loginname          desc='The login name of the user.' required='false' />"
 			         + "<input name=name               desc='The name of the role to be added.'/>"
