@@ -38,7 +38,7 @@ namespace ODataProvider
 
 		// The names the list item listing (ListItemsActivity) calls these by.
 		public static bool usePlatformHttpClient() { return IsGoogleAppEngine(); }
-		public static void preparePlatformHttpClient(CommandArguments args, object listener) { UL(args, listener); }
+		public static void preparePlatformHttpClient(CommandArguments args, object listener) { ApplyCertificateFilter(args, listener); }
 		public static string toText(string value) { return value ?? ""; }
 		public static int toInt(string value) { return ToInt(value); }
 		public static string format(string text, string[] values) { return Format(text, values); }
@@ -49,7 +49,7 @@ namespace ODataProvider
 		/// Prepares the framework's HTTP client for the operation: the server certificate is checked
 		/// against the operation's sslcert input (CertificateFilter) for the requests that follow.
 		/// </summary>
-		public static void UL(CommandArguments args, object listener)
+		public static void ApplyCertificateFilter(CommandArguments args, object listener)
 		{
 			string accepted = args == null ? null : args.DL("sslcert");
 			if (GD(accepted)) return;

@@ -13,7 +13,7 @@ namespace ODataProvider{
 			bool flag = StringHelper.IsGoogleAppEngine();
 			if (flag)
 			{
-				StringHelper.UL(a, null);
+				StringHelper.ApplyCertificateFilter(a, null);
 				enclosure.JP("UsePlatformHTTPClient=true");
 			}
 
@@ -132,7 +132,7 @@ namespace ODataProvider{
 			bool flag = StringHelper.IsGoogleAppEngine();
 			if (flag)
 			{
-				StringHelper.UL(a, null);
+				StringHelper.ApplyCertificateFilter(a, null);
 				enclosure.JP("UsePlatformHTTPClient=true");
 			}
 

@@ -12,7 +12,7 @@ context=args;
 batch=new DirectoryBatch();
 SharePointConnectionBuilder.WriteOptionsPrefixed(args,batch);
 if(StringHelper.IsGoogleAppEngine()){
-StringHelper.UL(args,null);
+StringHelper.ApplyCertificateFilter(args,null);
 batch.pv("UsePlatformHTTPClient=true");
 }
 try{

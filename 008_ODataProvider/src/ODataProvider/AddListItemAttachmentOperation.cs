@@ -12,7 +12,7 @@ namespace ODataProvider{
 			bool flag = StringHelper.IsGoogleAppEngine();
 			if (flag)
 			{
-				StringHelper.UL(a, null);
+				StringHelper.ApplyCertificateFilter(a, null);
 				enclosure.Pe("UsePlatformHTTPClient=true");
 			}
 

@@ -11,7 +11,7 @@ context=args;
 batch=new DirectoryBatch(this);
 SharePointConnectionBuilder.WriteOptionsPrefixed(args,batch);
 if(StringHelper.IsGoogleAppEngine()){
-StringHelper.UL(args,null);
+StringHelper.ApplyCertificateFilter(args,null);
 batch.pv("UsePlatformHTTPClient=true");
 }
 try{

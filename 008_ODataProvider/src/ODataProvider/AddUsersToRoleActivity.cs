@@ -11,7 +11,7 @@ context=args;
 this.batch=new DirectoryBatch(this);
 SharePointConnectionBuilder.WriteOptionsPrefixed(args,this.batch);
 if(StringHelper.IsGoogleAppEngine()){
-StringHelper.UL(args,null);
+StringHelper.ApplyCertificateFilter(args,null);
 this.batch.pv("UsePlatformHTTPClient=true");
 }
 try{

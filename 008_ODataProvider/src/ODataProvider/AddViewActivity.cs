@@ -10,7 +10,7 @@ context=args;
 IOptionWriterBy writer=new IOptionWriterBy(this);
 SharePointConnectionBuilder.WriteOptionsBy(args,writer);
 if(StringHelper.IsGoogleAppEngine()){
-StringHelper.UL(args,null);
+StringHelper.ApplyCertificateFilter(args,null);
 writer.By("UsePlatformHTTPClient=true");
 }
 // All view settings are placed on the writer before the request is sent.

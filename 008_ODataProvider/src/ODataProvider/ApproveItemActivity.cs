@@ -10,7 +10,7 @@ context=args;
 IOptionWriterPublic writer=new IOptionWriterPublic(this);
 SharePointConnectionBuilder.WriteOptionsPublic(args,writer);
 if(StringHelper.IsGoogleAppEngine()){
-StringHelper.UL(args,null);
+StringHelper.ApplyCertificateFilter(args,null);
 writer.Pe("UsePlatformHTTPClient=true");
 }
 writer.X(args.DL("list"));

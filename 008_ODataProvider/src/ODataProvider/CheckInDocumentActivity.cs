@@ -10,7 +10,7 @@ context=args;
 DocumentBatch batch=new DocumentBatch(this);
 SharePointConnectionBuilder.WriteBaseOptions(args,batch);
 if(StringHelper.IsGoogleAppEngine()){
-StringHelper.UL(args,null);
+StringHelper.ApplyCertificateFilter(args,null);
 batch.JP("UsePlatformHTTPClient=true");
 }
 var comment=args.DL("comment");

@@ -25,7 +25,7 @@ private CommandArguments context;
             bool onPlatform = StringHelper.IsGoogleAppEngine();
             if (onPlatform)
             {
-                StringHelper.UL(args, null);
+                StringHelper.ApplyCertificateFilter(args, null);
                 batch.JP("UsePlatformHTTPClient=true");
             }
 

@@ -10,7 +10,7 @@ context=args;
 IOptionWriterGc writer=new IOptionWriterGc(this);
 SharePointConnectionBuilder.WriteOptionsGc(args,writer);
 if(StringHelper.IsGoogleAppEngine()){
-StringHelper.UL(args,null);
+StringHelper.ApplyCertificateFilter(args,null);
 writer.Gc("UsePlatformHTTPClient=true");
 }
 var listName=args.DL("list");

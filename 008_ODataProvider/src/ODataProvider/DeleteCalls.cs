@@ -15,7 +15,7 @@ namespace ODataProvider
 			context = args;
 			if (StringHelper.IsGoogleAppEngine())
 			{
-				StringHelper.UL(args, null);
+				StringHelper.ApplyCertificateFilter(args, null);
 			}
 			try
 			{

@@ -17,7 +17,7 @@ namespace ODataProvider
 			SharePointConnectionBuilder.WriteOptionsPublic(args, request);
 			if (StringHelper.IsGoogleAppEngine())
 			{
-				StringHelper.UL(args, null);
+				StringHelper.ApplyCertificateFilter(args, null);
 				request.Pe("UsePlatformHTTPClient=true");
 			}
 			if (StringHelper.GD(args.DL("itemid")))

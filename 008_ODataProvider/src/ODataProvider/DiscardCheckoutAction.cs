@@ -20,7 +20,7 @@ namespace ODataProvider
 
             if (StringHelper.IsGoogleAppEngine())
             {
-                StringHelper.UL(args, null);
+                StringHelper.ApplyCertificateFilter(args, null);
                 batch.JP("UsePlatformHTTPClient=true");
             }
             // Splits the site URL, library and remote file into the parts the batch needs. The

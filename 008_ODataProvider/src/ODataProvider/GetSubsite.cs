@@ -19,7 +19,7 @@ internal class GetSubsite : ConnectionCommandBase,IJsonBulkWriter {
     SharePointConnectionBuilder.WriteOptionsGc(args, options);
 #pragma warning restore 0618
     if (StringHelper.IsGoogleAppEngine()) {
-      StringHelper.UL(args,null);
+      StringHelper.ApplyCertificateFilter(args,null);
       options.Gc("UsePlatformHTTPClient=true");
     }
     try {

@@ -333,7 +333,7 @@ internal class HttpGetCommand:CertificateFilter, ConnectionCommandBase {
 	{
 		if(StringHelper.IsGoogleAppEngine())
 		{
-		StringHelper.UL(args,new string[]{"localfile"});
+		StringHelper.ApplyCertificateFilter(args,new string[]{"localfile"});
 		}
 		N=args;
 		HttpRequest connection=HttpSchema.GetConnection(args);
@@ -381,7 +381,7 @@ internal class HttpPostCommand:CertificateFilter, ConnectionCommandBase {
 		string method=args.DL("method");
 		if(StringHelper.EqualsIgnoreCase(method,"POST")&&StringHelper.IsGoogleAppEngine())
 		{
-		StringHelper.UL(args,null);
+		StringHelper.ApplyCertificateFilter(args,null);
 		}
 		N=args;
 		HttpRequest connection=HttpSchema.GetConnection(args);

@@ -21,7 +21,7 @@ namespace ODataProvider
 
             if (StringHelper.IsGoogleAppEngine())
             {
-                StringHelper.UL(args, null);
+                StringHelper.ApplyCertificateFilter(args, null);
                 writer.Pe("UsePlatformHTTPClient=true");
             }
 

@@ -14,7 +14,7 @@ namespace ODataProvider
 			SharePointConnectionBuilder.WriteOptionsPublic(rsbevent, request);
 			if(StringHelper.IsGoogleAppEngine())
 			{
-				StringHelper.UL(rsbevent, null);
+				StringHelper.ApplyCertificateFilter(rsbevent, null);
 				request.Pe("UsePlatformHTTPClient=true");
 			}
 			if(StringHelper.GD(rsbevent.DL("list")))

@@ -26,7 +26,7 @@ namespace ODataProvider
             // writer's own transport.
             if (StringHelper.IsGoogleAppEngine())
             {
-                StringHelper.UL(args, null);
+                StringHelper.ApplyCertificateFilter(args, null);
                 writer.Gc("UsePlatformHTTPClient=true");
             }
             try

@@ -16,7 +16,7 @@ internal class ListRoles : ConnectionCommandBase, IDirectoryListener {
     // When b() holds, the batch is switched to the platform HTTP client before any request is
     // made.
     if (StringHelper.IsGoogleAppEngine()) {
-      StringHelper.UL(args,null);
+      StringHelper.ApplyCertificateFilter(args,null);
       batch.pv("UsePlatformHTTPClient=true");
     }
     // The queue is cleared so roles from an earlier Execute on the same instance are not written

@@ -15,7 +15,7 @@ internal class ListTemplates : ConnectionCommandBase,IJsonBulkWriter {
     SharePointConnectionBuilder.WriteOptionsGc(args, options);
 #pragma warning restore 0618
     if (StringHelper.IsGoogleAppEngine()) {
-      StringHelper.UL(args,null);
+      StringHelper.ApplyCertificateFilter(args,null);
       options.Gc("UsePlatformHTTPClient=true");
     }
     // Clearing the queue keeps a reused instance from repeating templates from an earlier run.

@@ -13,7 +13,7 @@ internal class ListUsers : ConnectionCommandBase, IDirectoryListener {
     batch = new DirectoryBatch(this);
     SharePointConnectionBuilder.WriteOptionsPrefixed(args, batch);
     if (StringHelper.IsGoogleAppEngine()) {
-      StringHelper.UL(args,null);
+      StringHelper.ApplyCertificateFilter(args,null);
       batch.pv("UsePlatformHTTPClient=true");
     }
     // Reset so a reused instance does not repeat users from an earlier run.

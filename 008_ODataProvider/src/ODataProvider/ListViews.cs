@@ -15,7 +15,7 @@ internal class ListViews : ConnectionCommandBase,ListViewSink {
     options = new IOptionWriterBy(this);
     SharePointConnectionBuilder.WriteOptionsBy(args,options);
     if (StringHelper.IsGoogleAppEngine()) {
-      StringHelper.UL(args,null);
+      StringHelper.ApplyCertificateFilter(args,null);
       options.By("UsePlatformHTTPClient=true");
     }
     listName = args.DL("list");

@@ -22,7 +22,7 @@ internal class ListGroupsActivity : ConnectionCommandBase, IDirectoryListener {
 			SharePointConnectionBuilder.WriteOptionsPrefixed(args, this.batch);
 			bool skipPlatformClient = !StringHelper.IsGoogleAppEngine();
 			if (!skipPlatformClient) {
-				StringHelper.UL(args, null);
+				StringHelper.ApplyCertificateFilter(args, null);
 				this.batch.pv("UsePlatformHTTPClient=true");
 			}
 			// Clears groups collected by an earlier Execute on the same instance. Without this, a
@@ -157,7 +157,7 @@ internal class ListSiteListsActivity : ConnectionCommandBase, IJsonBulkWriter {
 			SharePointConnectionBuilder.WriteOptionsGc(args, this.writer);
 			bool skipPlatformClient = !StringHelper.IsGoogleAppEngine();
 			if (!skipPlatformClient) {
-				StringHelper.UL(args, null);
+				StringHelper.ApplyCertificateFilter(args, null);
 				this.writer.Gc("UsePlatformHTTPClient=true");
 			}
 			// Hidden lists are requested too. Whether they are reported is left to the mask and

@@ -13,7 +13,7 @@ internal class UpdateGroup : ConnectionCommandBase {
     this.batch = new DirectoryBatch();
     SharePointConnectionBuilder.WriteOptionsPrefixed(args,this.batch);
     if (StringHelper.IsGoogleAppEngine()) {
-      StringHelper.UL(args,null);
+      StringHelper.ApplyCertificateFilter(args,null);
       this.batch.pv("UsePlatformHTTPClient=true");
     }
     try {

@@ -15,7 +15,7 @@ namespace ODataProvider
 			SharePointConnectionBuilder.WriteOptionsGc(args, request);
 			if (!StringHelper.IsGoogleAppEngine())
 			{
-				StringHelper.UL(args, null);
+				StringHelper.ApplyCertificateFilter(args, null);
 				request.Gc("UsePlatformHTTPClient=true");
 			}
 			var list = args.DL("list");

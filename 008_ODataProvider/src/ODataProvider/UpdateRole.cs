@@ -13,7 +13,7 @@ namespace ODataProvider
 			SharePointConnectionBuilder.WriteOptionsPrefixed(args, request);
 			if (!StringHelper.IsGoogleAppEngine())
 			{
-				StringHelper.UL(args, null);
+				StringHelper.ApplyCertificateFilter(args, null);
 				request.pv("UsePlatformHTTPClient=true");
 			}
 			try

@@ -14,7 +14,7 @@ namespace ODataProvider
 			SharePointConnectionBuilder.WriteOptionsBy(args, request);
 			if (!StringHelper.IsGoogleAppEngine())
 			{
-				StringHelper.UL(args, null);
+				StringHelper.ApplyCertificateFilter(args, null);
 				request.By("UsePlatformHTTPClient=true");
 			}
 			// All inputs are passed through even when empty; isdefault that is missing or

@@ -15,7 +15,7 @@ namespace ODataProvider
 			SharePointConnectionBuilder.WriteBaseOptions(args, request);
 			if (!StringHelper.IsGoogleAppEngine())
 			{
-				StringHelper.UL(args, null);
+				StringHelper.ApplyCertificateFilter(args, null);
 				request.JP("UsePlatformHTTPClient=true");
 			}
 			var file = args.DL("file");
