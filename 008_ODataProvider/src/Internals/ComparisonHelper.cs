@@ -33,7 +33,7 @@ namespace ODataProvider
 				case ComparisonType.LIKE: return PatternMatcher.G(Text(left), StringHelper.GA(Text(right)));
 				case ComparisonType.CONTAINS: return Text(left).IndexOf(Text(right), StringComparison.OrdinalIgnoreCase) >= 0;
 			}
-			throw ErrorFactory2.e("ComparisonException", "The comparison {0} is not supported.", op);
+			throw ErrorFactory2.Create("ComparisonException", "The comparison {0} is not supported.", op);
 		}
 
 		private bool Contains(object list, object value)
@@ -59,7 +59,7 @@ namespace ODataProvider
 			if (TryDate(left, out x) && TryDate(right, out y)) return x.CompareTo(y);
 			if (left is bool || right is bool)
 			{
-				bool p = StringHelper.sh(Text(left), false), q = StringHelper.sh(Text(right), false);
+				bool p = StringHelper.ToBool(Text(left), false), q = StringHelper.ToBool(Text(right), false);
 				return p.CompareTo(q);
 			}
 			return string.Compare(Text(left), Text(right), StringComparison.OrdinalIgnoreCase);

@@ -25,36 +25,36 @@ namespace ODataProvider
 		}
 
 		/// <summary>The URL-encoded text decoded.</summary>
-		public static string GN(string text) { return text == null ? null : Uri.UnescapeDataString(text.Replace("+", " ")); }
+		public static string UrlDecode(string text) { return text == null ? null : Uri.UnescapeDataString(text.Replace("+", " ")); }
 
 		/// <summary>The text as an integer, 0 when it is not one.</summary>
-		public static int GR(string text) { return (int)BooleanParser.m(text); }
+		public static int ToInt(string text) { return (int)BooleanParser.ParseLong(text); }
 
 		/// <summary>
 		/// Whether the provider runs on Google App Engine, where the operations must send through the
 		/// platform's HTTP client and the file operations are refused (as their messages say). It doesn't.
 		/// </summary>
-		public static bool b() { return false; }
+		public static bool IsGoogleAppEngine() { return false; }
 
 		// The names the list item listing (ListItemsActivity) calls these by.
-		public static bool usePlatformHttpClient() { return b(); }
-		public static void preparePlatformHttpClient(CommandArguments args, object listener) { UL(args, listener); }
+		public static bool usePlatformHttpClient() { return IsGoogleAppEngine(); }
+		public static void preparePlatformHttpClient(CommandArguments args, object listener) { ApplyCertificateFilter(args, listener); }
 		public static string toText(string value) { return value ?? ""; }
-		public static int toInt(string value) { return GR(value); }
-		public static string format(string text, string[] values) { return Uo(text, values); }
-		public static bool toBoolean(string value, bool defaultValue) { return sh(value, defaultValue); }
+		public static int toInt(string value) { return ToInt(value); }
+		public static string format(string text, string[] values) { return Format(text, values); }
+		public static bool toBoolean(string value, bool defaultValue) { return ToBool(value, defaultValue); }
 		public static string valueOf(string value) { return value; }
 
 		/// <summary>
 		/// Prepares the framework's HTTP client for the operation: the server certificate is checked
 		/// against the operation's sslcert input (CertificateFilter) for the requests that follow.
 		/// </summary>
-		public static void UL(CommandArguments args, object listener)
+		public static void ApplyCertificateFilter(CommandArguments args, object listener)
 		{
 			string accepted = args == null ? null : args.DL("sslcert");
 			if (GD(accepted)) return;
 			System.Net.ServicePointManager.ServerCertificateValidationCallback = (sender, certificate, chain, errors) =>
-				CertificateFilter.F(args, certificate == null ? null : certificate.GetRawCertData(), errors == System.Net.Security.SslPolicyErrors.None);
+				CertificateFilter.AcceptsCertificate(args, certificate == null ? null : certificate.GetRawCertData(), errors == System.Net.Security.SslPolicyErrors.None);
 		}
 	}
 
@@ -78,16 +78,16 @@ namespace ODataProvider
 		/// platform's answer; else the certificate must be the one given as PEM or base64, or match
 		/// its SHA-1 or MD5 thumbprint (hex, colons or spaces allowed).
 		/// </summary>
-		public static bool F(CommandArguments args, byte[] certificate, bool accepted)
+		public static bool AcceptsCertificate(CommandArguments args, byte[] certificate, bool accepted)
 		{
-			return J(args == null ? null : args.DL("sslcert"), null, certificate, accepted);
+			return AcceptsCertificate(args == null ? null : args.DL("sslcert"), null, certificate, accepted);
 		}
 
-		/// <summary>The same check against the certificate setting given (the log file is not written).</summary>
-		/// <summary>F under the name the list item listing (ListItemsActivity) calls.</summary>
-		public static bool displayimage(CommandArguments args, byte[] certificate, bool accepted) { return F(args, certificate, accepted); }
+		/// <summary>AcceptsCertificate under the name the list item listing (ListItemsActivity) calls.</summary>
+		public static bool displayimage(CommandArguments args, byte[] certificate, bool accepted) { return AcceptsCertificate(args, certificate, accepted); }
 
-		public static bool J(string wanted, string logFile, byte[] certificate, bool accepted)
+		/// <summary>The same check against the certificate setting given (the log file is not written).</summary>
+		public static bool AcceptsCertificate(string wanted, string logFile, byte[] certificate, bool accepted)
 		{
 			if (StringHelper.GD(wanted) || string.Equals(wanted.Trim(), "TRUSTED", StringComparison.OrdinalIgnoreCase)) return accepted;
 			if (wanted.Trim() == "*") return true;
@@ -105,12 +105,12 @@ namespace ODataProvider
 	internal static class DescriptionBuilder
 	{
 		/// <summary>The description elements of the inputs common to the alias's operations (none beyond the schemas the operations add).</summary>
-		public static string a(string alias) { return ""; }
+		public static string CommonInputs(string alias) { return ""; }
 
 		/// <summary>The description elements of a part of the alias's inputs (header:*, cookie:*): none beyond the schemas the operations add.</summary>
-		public static string a(string alias, string part) { return ""; }
+		public static string CommonInputs(string alias, string part) { return ""; }
 
-		public static string build(string alias) { return a(alias); }
+		public static string build(string alias) { return CommonInputs(alias); }
 	}
 
 	/// <summary>The SharePoint Online security cookies kept per site by the online sign-in.</summary>

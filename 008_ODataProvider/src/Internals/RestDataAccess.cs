@@ -67,7 +67,7 @@ namespace ODataProvider
 			foreach (BuilderState row in Run(script, null, new PropertyBag(), null, null))
 			{
 				string tableName = row.Dk("TableName");
-				if (name != null && !StringHelper.sN(name, tableName)) continue;
+				if (name != null && !StringHelper.EqualsIgnoreCase(name, tableName)) continue;
 				System.Collections.Hashtable extra = new System.Collections.Hashtable(StringComparer.OrdinalIgnoreCase);
 				foreach (string key in row.Dw()) extra[key] = row.Dk(key);
 				tables.Add(new TableInfo(connection.GetCatalogName(), connection.GetSchemaName(), tableName, type, null, row.Dk("Description"), false, extra));
@@ -86,7 +86,7 @@ namespace ODataProvider
 				ColumnIndexMap extra = new ColumnIndexMap();
 				foreach (string key in row.Dw()) if (key.StartsWith("other:", StringComparison.OrdinalIgnoreCase)) extra[key] = row.Dk(key);
 				columns.Add(ColumnInfoFactory.C(connection.GetCatalogName(), connection.GetSchemaName(), table, row.Dk("ColumnName"), row.Dk("ColumnSize"), columns.Count, row.Dk("DataTypeName") ?? row.Dk("DataType"),
-					StringHelper.sh(row.Dk("IsKey"), false), StringHelper.sh(row.Dk("IsReadOnly"), false), null, row.Dk("Description"), null, null, false, null, false, false, null, extra));
+					StringHelper.ToBool(row.Dk("IsKey"), false), StringHelper.ToBool(row.Dk("IsReadOnly"), false), null, row.Dk("Description"), null, null, false, null, false, false, null, extra));
 			}
 			return columns.ToArray();
 		}
@@ -97,7 +97,7 @@ namespace ODataProvider
 			SqlStatement statement = parsed == null ? null : parsed.GetStatement();
 			if (statement == null || statement.GetTable() == null)
 			{
-				throw ErrorFactory2.e("ExecutionException", "Only statements on a table are run here: {0}", parsed == null ? "" : parsed.GetOriginal());
+				throw ErrorFactory2.Create("ExecutionException", "Only statements on a table are run here: {0}", parsed == null ? "" : parsed.GetOriginal());
 			}
 			SqlMemoryQuery.RefuseSubQueries(statement.GetCriteria());
 			string table = ColumnInfoFactory.W(statement.GetTable().GetName());
@@ -138,7 +138,7 @@ namespace ODataProvider
 		private static int Affected(List<BuilderState> rows)
 		{
 			int affected = 0;
-			foreach (BuilderState row in rows) affected += StringHelper.ss(row.Dk("@affectedrows"), 0);
+			foreach (BuilderState row in rows) affected += StringHelper.ToInt(row.Dk("@affectedrows"), 0);
 			return affected;
 		}
 
@@ -146,7 +146,7 @@ namespace ODataProvider
 		private IResultSet ExecuteProcedure(string name, SqlParser parsed, QueryParameterCollection parameters)
 		{
 			string script = catalog.GetScript(name.ToUpperInvariant() + ".MIROREL");
-			if (script == null) throw ErrorFactory2.e("ExecutionException", "The procedure {0} is not found.", name);
+			if (script == null) throw ErrorFactory2.Create("ExecutionException", "The procedure {0} is not found.", name);
 			PropertyBag input = new PropertyBag();
 			foreach (QueryParameter parameter in parameters)
 			{
@@ -173,17 +173,17 @@ namespace ODataProvider
 		private static void ExecuteOperation(CommandArguments args)
 		{
 			string name = args.DL("operationname");
-			if (StringHelper.sN(name, "GetOAuthAccessToken") || StringHelper.sN(name, "GetOAuthAuthorizationURL") || StringHelper.sN(name, "RefreshOAuthAccessToken"))
+			if (StringHelper.EqualsIgnoreCase(name, "GetOAuthAccessToken") || StringHelper.EqualsIgnoreCase(name, "GetOAuthAuthorizationURL") || StringHelper.EqualsIgnoreCase(name, "RefreshOAuthAccessToken"))
 			{
-				throw ErrorFactory2.e("ExecutionException", "The procedure {0} signs in through Azure AD with the embedded client credentials, which are not decoded in this build.", name);
+				throw ErrorFactory2.Create("ExecutionException", "The procedure {0} signs in through Azure AD with the embedded client credentials, which are not decoded in this build.", name);
 			}
 			SharePointConnection2 connection = (SharePointConnection2)args.DD("connection");
 			BuilderState request = args.Qo();
 			StringHelper.jL(args.Qt(), request, false);
 			ConnectionAuthHelper.ApplyConnectionProperties(args, request, connection);
 			SsoAuthenticator.ConfigureSsoCookie(connection, args, request);
-			if (StringHelper.sN(name, "DownloadDocument")) args.LJ(new LibraryDocumentDownloadOperation(), request);
-			else if (StringHelper.sN(name, "DownloadAttachment")) args.LJ(new SiteFileDownloadOperation(), request);
+			if (StringHelper.EqualsIgnoreCase(name, "DownloadDocument")) args.LJ(new LibraryDocumentDownloadOperation(), request);
+			else if (StringHelper.EqualsIgnoreCase(name, "DownloadAttachment")) args.LJ(new SiteFileDownloadOperation(), request);
 		}
 
 		/// <summary>
@@ -203,7 +203,7 @@ namespace ODataProvider
 			Action<CommandArguments> operation;
 			if (!call.Success || !Operations.TryGetValue(call.Groups[1].Value, out operation))
 			{
-				throw ErrorFactory2.e("ExecutionException", "The script {0} runs a script that the operation map does not name, and scripts are not run here: there is no script runtime.", scriptName);
+				throw ErrorFactory2.Create("ExecutionException", "The script {0} runs a script that the operation map does not name, and scripts are not run here: there is no script runtime.", scriptName);
 			}
 			Rows rows = new Rows();
 			ExecutionContext context = new ExecutionContext(inputs, rows);

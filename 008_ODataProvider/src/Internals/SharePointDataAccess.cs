@@ -10,7 +10,7 @@ namespace ODataProvider
 		/// <summary>The data access chain of a data connection: the site's lists and their items, over the services of the connection's schema (SOAP, REST).</summary>
 		public static IDataAccess l(SharePointConnection2 connection, DataAccessOptions options)
 		{
-			if (StringHelper.sN(connection.GetConnectionProperty("schema"), "REST")) return new RestDataAccess(connection);
+			if (StringHelper.EqualsIgnoreCase(connection.GetConnectionProperty("schema"), "REST")) return new RestDataAccess(connection);
 			return new SharePointDataAccess(connection, options);
 		}
 	}
@@ -51,7 +51,7 @@ namespace ODataProvider
 			List<TableInfo> tables = new List<TableInfo>();
 			foreach (string[] list in ReadLists())
 			{
-				if (table != null && !StringHelper.sN(table, list[1])) continue;
+				if (table != null && !StringHelper.EqualsIgnoreCase(table, list[1])) continue;
 				// As the table listing (ListTablesProvider) describes a list to the operations: its
 				// internal name, template and default view.
 				System.Collections.Hashtable extra = new System.Collections.Hashtable();
@@ -65,15 +65,15 @@ namespace ODataProvider
 
 		public override TableInfo[] GetViews(string catalog, string schema, string view)
 		{
-			if (view != null && !StringHelper.sN(view, ListsView)) return new TableInfo[0];
+			if (view != null && !StringHelper.EqualsIgnoreCase(view, ListsView)) return new TableInfo[0];
 			return new TableInfo[] { new TableInfo(connection.GetCatalogName(), connection.GetSchemaName(), ListsView, "VIEW", null, "Lists the available lists in SharePoint.", false, null) };
 		}
 
 		public override ColumnInfo[] GetColumns(string catalog, string schema, string table)
 		{
-			string[] operationView = Array.Find(OperationViews, v => StringHelper.sN(table, v[0]));
+			string[] operationView = Array.Find(OperationViews, v => StringHelper.EqualsIgnoreCase(table, v[0]));
 			if (operationView != null) return ViewColumns(operationView[1], operationView[0]);
-			return StringHelper.sN(table, ListsView) ? ListsColumns() : ReadListColumns(table).W();
+			return StringHelper.EqualsIgnoreCase(table, ListsView) ? ListsColumns() : ReadListColumns(table).W();
 		}
 
 		/// <summary>A SELECT on the Lists view or on a list; other statements are not run by this data access.</summary>
@@ -92,7 +92,7 @@ namespace ODataProvider
 			SqlQueryStatement select = query.GetQuery() == null ? null : query.GetQuery().GetSelect();
 			if (select == null || select.GetTable() == null)
 			{
-				throw ErrorFactory2.e("ExecutionException", "Only SELECT statements on the Lists view and on lists are run here: {0}", query.GetQuery() == null ? "" : query.GetQuery().GetOriginal());
+				throw ErrorFactory2.Create("ExecutionException", "Only SELECT statements on the Lists view and on lists are run here: {0}", query.GetQuery() == null ? "" : query.GetQuery().GetOriginal());
 			}
 			string table = ColumnInfoFactory.W(select.GetTable().GetName());
 			if (table.StartsWith("sys_", StringComparison.OrdinalIgnoreCase))
@@ -101,12 +101,12 @@ namespace ODataProvider
 			}
 			if (select.IsJoinQuery() || (select.GetGroupBy() != null && select.GetGroupBy().Size() > 0))
 			{
-				throw ErrorFactory2.e("ExecutionException", "Joins and GROUP BY are not evaluated here: {0}", query.GetQuery().GetOriginal());
+				throw ErrorFactory2.Create("ExecutionException", "Joins and GROUP BY are not evaluated here: {0}", query.GetQuery().GetOriginal());
 			}
 			ColumnInfo[] columns;
 			List<BuilderState> rows;
-			string[] operationView = Array.Find(OperationViews, v => StringHelper.sN(table, v[0]));
-			if (StringHelper.sN(table, ListsView))
+			string[] operationView = Array.Find(OperationViews, v => StringHelper.EqualsIgnoreCase(table, v[0]));
+			if (StringHelper.EqualsIgnoreCase(table, ListsView))
 			{
 				columns = ListsColumns();
 				rows = ListsRows();
@@ -154,11 +154,11 @@ namespace ODataProvider
 		{
 			SqlStatement statement = parsed.GetStatement();
 			string table = ColumnInfoFactory.W(statement.GetTable().GetName());
-			if (StringHelper.sN(table, ListsView) || table.StartsWith("sys_", StringComparison.OrdinalIgnoreCase))
+			if (StringHelper.EqualsIgnoreCase(table, ListsView) || table.StartsWith("sys_", StringComparison.OrdinalIgnoreCase))
 			{
-				throw ErrorFactory2.e("ExecutionException", "The {0} table cannot be changed.", table);
+				throw ErrorFactory2.Create("ExecutionException", "The {0} table cannot be changed.", table);
 			}
-			if (StringHelper.sN(table, "Views")) return WriteViews(parsed, parameters);
+			if (StringHelper.EqualsIgnoreCase(table, "Views")) return WriteViews(parsed, parameters);
 			ColumnResolver listColumns = ReadListColumns(table);
 			ColumnInfo[] columns = listColumns.W();
 			ColumnFinder.Refuse(statement.GetCriteria(), columns);
@@ -187,7 +187,7 @@ namespace ODataProvider
 				rows = rows.FindAll(row => criteria == null || true.Equals(Evaluate(criteria, row, parameters)));
 			}
 			ColumnInfo key = Array.Find(columns, c => c.GetIsKey());
-			if (key == null) throw ErrorFactory2.e("ExecutionException", "The {0} list has no ID column.", table);
+			if (key == null) throw ErrorFactory2.Create("ExecutionException", "The {0} list has no ID column.", table);
 			foreach (BuilderState row in rows)
 			{
 				PropertyBag input = WriteInputs(table);
@@ -221,7 +221,7 @@ namespace ODataProvider
 		{
 			string name = ColumnInfoFactory.W(parsed.GetExec().GetTable().GetName());
 			string script = SharePointCatalog.ForCatalog("SOAP").GetScript(name.ToUpperInvariant() + ".MIROREL");
-			if (script == null) throw ErrorFactory2.e("ExecutionException", "The procedure {0} is not found.", name);
+			if (script == null) throw ErrorFactory2.Create("ExecutionException", "The procedure {0} is not found.", name);
 			Match call = Regex.Match(script, "op=[\"'](\\w+)[\"']");
 			Match operation = Regex.Match(script, "attr=\"(?:globalin\\.|_input\\.)?operationname\"\\s+value=\"(\\w+)\"");
 			ConnectionCommandBase run = null;
@@ -230,7 +230,7 @@ namespace ODataProvider
 			else if (call.Success && call.Groups[1].Value == "sharepointadoCreateSchema") run = new SchemaGenerator();
 			if (run == null)
 			{
-				throw ErrorFactory2.e("ExecutionException", "The procedure {0} runs a script that the operation map does not name, and scripts are not run here: there is no script runtime.", name);
+				throw ErrorFactory2.Create("ExecutionException", "The procedure {0} runs a script that the operation map does not name, and scripts are not run here: there is no script runtime.", name);
 			}
 			PropertyBag inputs = new PropertyBag();
 			foreach (QueryParameter parameter in parameters)
@@ -263,8 +263,8 @@ namespace ODataProvider
 
 		private static ColumnInfo Column(ColumnInfo[] columns, string name)
 		{
-			ColumnInfo found = Array.Find(columns, c => StringHelper.sN(c.GetColumnName(), name));
-			if (found == null) throw ErrorFactory2.e("ExecutionException", "The {0} column is not found.", name);
+			ColumnInfo found = Array.Find(columns, c => StringHelper.EqualsIgnoreCase(c.GetColumnName(), name));
+			if (found == null) throw ErrorFactory2.Create("ExecutionException", "The {0} column is not found.", name);
 			return found;
 		}
 
@@ -408,8 +408,8 @@ namespace ODataProvider
 					picked.AddRange(columns);
 					continue;
 				}
-				ColumnInfo found = Array.Find(columns, c => StringHelper.sN(c.GetColumnName(), column.GetColumnName()));
-				if (found == null) throw ErrorFactory2.e("ExecutionException", "The {0} column is not found.", column.GetColumnName());
+				ColumnInfo found = Array.Find(columns, c => StringHelper.EqualsIgnoreCase(c.GetColumnName(), column.GetColumnName()));
+				if (found == null) throw ErrorFactory2.Create("ExecutionException", "The {0} column is not found.", column.GetColumnName());
 				picked.Add(!column.HasAlias() ? found : ColumnInfo.CreateFrom(found, picked.Count, found.GetCatalogName(), found.GetSchemaName(), found.GetTableName(), found.GetTableName(),
 					found.GetColumnName(), column.GetAlias(), found.GetDataType(), found.GetBinaryDataType(), found.GetColumnSize(), found.GetPrecision(), found.GetScale(),
 					found.GetIsDbGenerated(), found.GetIsOwnedByDB(), found.GetIsHidden(), found.GetIsNullable(), found.GetIsReadonly(), found.GetIsKey(), found.GetIsAutoIncrement(), found.GetDescription(), found.GetReference()));
@@ -452,7 +452,7 @@ namespace ODataProvider
 			if (SqlValueExpression.IsParameter(expression))
 			{
 				QueryParameter parameter = ColumnInfoProvider.u(parameters, ((SqlValueExpression)expression).GetParameterName());
-				if (parameter == null) throw ErrorFactory2.e("ExecutionException", "Parameter {0} was not found in the parameter collection.", ((SqlValueExpression)expression).GetParameterName());
+				if (parameter == null) throw ErrorFactory2.Create("ExecutionException", "Parameter {0} was not found in the parameter collection.", ((SqlValueExpression)expression).GetParameterName());
 				return parameter.GetOriginalValue();
 			}
 			if (expression is SqlOperationExpression)
@@ -479,7 +479,7 @@ namespace ODataProvider
 				SqlExpression left = WithoutPseudoColumns(and.GetLeft(), columns), right = WithoutPseudoColumns(and.GetRight(), columns);
 				return left == null || right == null ? left ?? right : new SqlCondition(left, SqlLogicalOperator.And, right);
 			}
-			Predicate<SqlExpression> pseudo = side => side is SqlGeneralColumn && Array.Exists(columns, c => StringHelper.sN(c.GetColumnName(), ((SqlColumn)side).GetColumnName()) && (StringHelper.sh(c.GetExtraInfo("IsPseudoColumn"), false) || (c.GetExtraInfo("other:internalcolumnname") ?? "").StartsWith("EvdeFen.")));
+			Predicate<SqlExpression> pseudo = side => side is SqlGeneralColumn && Array.Exists(columns, c => StringHelper.EqualsIgnoreCase(c.GetColumnName(), ((SqlColumn)side).GetColumnName()) && (StringHelper.ToBool(c.GetExtraInfo("IsPseudoColumn"), false) || (c.GetExtraInfo("other:internalcolumnname") ?? "").StartsWith("EvdeFen.")));
 			return criteria is SqlCriteria && (pseudo(((SqlCriteria)criteria).GetLeft()) || pseudo(((SqlCriteria)criteria).GetRight())) ? null : criteria;
 		}
 
@@ -495,7 +495,7 @@ namespace ODataProvider
 
 			protected override SqlColumn Visit(SqlColumn column)
 			{
-				if (column is SqlGeneralColumn && !Array.Exists(columns, c => StringHelper.sN(c.GetColumnName(), column.GetColumnName()))) throw ErrorFactory2.e("ExecutionException", "The {0} column is not found.", column.GetColumnName());
+				if (column is SqlGeneralColumn && !Array.Exists(columns, c => StringHelper.EqualsIgnoreCase(c.GetColumnName(), column.GetColumnName()))) throw ErrorFactory2.Create("ExecutionException", "The {0} column is not found.", column.GetColumnName());
 				return base.Visit(column);
 			}
 		}
@@ -630,24 +630,24 @@ namespace ODataProvider
 			else if (view[0] == "Permissions")
 			{
 				// With an ItemID the script lists the item's members (sharepointadoListMembers), which is not in the first commit.
-				if (!StringHelper.GD(input.Dk("ItemID"))) throw ErrorFactory2.e("ExecutionException", "The members of an item (Permissions with an ItemID) are not listed in this build.");
+				if (!StringHelper.GD(input.Dk("ItemID"))) throw ErrorFactory2.Create("ExecutionException", "The members of an item (Permissions with an ItemID) are not listed in this build.");
 				new ObjectPermissionsActivity().Execute(args);
 			}
 			else if (view[0] == "Subsites") new GetSubsite().Execute(args);
 			else if (view[0] == "FileVersions")
 			{
-				if (StringHelper.GD(input.Dk("Library"))) throw ErrorFactory2.e("ExecutionException", "A Library must be specified when selecting available file versions from FileVersions.");
-				if (StringHelper.GD(input.Dk("File"))) throw ErrorFactory2.e("ExecutionException", "A File must be specified when selecting the available file versions from FileVersions.");
+				if (StringHelper.GD(input.Dk("Library"))) throw ErrorFactory2.Create("ExecutionException", "A Library must be specified when selecting available file versions from FileVersions.");
+				if (StringHelper.GD(input.Dk("File"))) throw ErrorFactory2.Create("ExecutionException", "A File must be specified when selecting the available file versions from FileVersions.");
 				new ListFileVersions().Execute(args);
 			}
 			else if (view[0] == "Attachments")
 			{
-				if (StringHelper.GD(input.Dk("List")) || StringHelper.GD(input.Dk("ItemID"))) throw ErrorFactory2.e("ExecutionException", "Both a List and an ItemId must be specified to return Attachments.");
+				if (StringHelper.GD(input.Dk("List")) || StringHelper.GD(input.Dk("ItemID"))) throw ErrorFactory2.Create("ExecutionException", "Both a List and an ItemId must be specified to return Attachments.");
 				new ListAttachmentsActivity().Execute(args);
 			}
 			else
 			{
-				if (StringHelper.GD(input.Dk("List")) && StringHelper.GD(input.Dk("ID"))) throw ErrorFactory2.e("ExecutionException", "Please specify the List you are requesting Views for in your query.");
+				if (StringHelper.GD(input.Dk("List")) && StringHelper.GD(input.Dk("ID"))) throw ErrorFactory2.Create("ExecutionException", "Please specify the List you are requesting Views for in your query.");
 				args.GetRows().AddRange(RunViewOperation("spsListViews", input, null, parameters));
 			}
 			List<BuilderState> rows = new List<BuilderState>();
@@ -682,12 +682,12 @@ namespace ODataProvider
 				extra.Add("internalcolumnname", internalName);
 				extra.Add("other:datasourcedatatype", type);
 				int dataType = DataTypeOf(type);
-				bool isKey = StringHelper.sN(internalName, "ID");
+				bool isKey = StringHelper.EqualsIgnoreCase(internalName, "ID");
 				columns.Y(new ColumnInfo(columns.e(), name, connection.GetCatalogName(), connection.GetSchemaName(), listName, name, dataType, dataType == ColumnInfo.DATA_TYPE_VARCHAR ? 2000 : 0, 0, 0, type,
 					false, false, false, !isKey && field[3] != "True", isKey, isKey, isKey, "", "", extra));
 			}
 			// With PseudoColumns=*=* the list also has the inputs of GetListItems that the SOAP catalog's SYS_TABLECOLUMNS.RSD adds (CAMLQuery, QueryOptions, ViewId).
-			if (StringHelper.sN(connection.GetConnectionProperty("PseudoColumns"), "*=*"))
+			if (StringHelper.EqualsIgnoreCase(connection.GetConnectionProperty("PseudoColumns"), "*=*"))
 			{
 				foreach (Match pseudo in Regex.Matches(SharePointCatalog.ForCatalog("SOAP").GetScript("SYS_TABLECOLUMNS.RSD"), "\"column.ColumnName\" value=\"(\\w+)\".*?\"column.Description\" value=\"([^\"]*)\""))
 				{
@@ -723,12 +723,12 @@ namespace ODataProvider
 			client.SetListName(listName);
 			client.SetQuery(caml);
 			// A pseudo column the WHERE gives by = is an input of the request, as ListQueryOperation sends it: the query (in place of the CAML built), the query options, the view.
-			foreach (ColumnInfo pseudo in Array.FindAll(columns.W(), c => StringHelper.sh(c.GetExtraInfo("IsPseudoColumn"), false)))
+			foreach (ColumnInfo pseudo in Array.FindAll(columns.W(), c => StringHelper.ToBool(c.GetExtraInfo("IsPseudoColumn"), false)))
 			{
 				SqlExpression given = select.GetCriteria() == null ? null : ColumnInfoProvider.G(select.GetCriteria(), pseudo.GetColumnName(), false);
 				if (given == null) continue;
 				string value = Convert.ToString(Evaluate(given, null, parameters), System.Globalization.CultureInfo.InvariantCulture);
-				if (StringHelper.sN(pseudo.GetColumnName(), "CAMLQuery")) client.SetQuery(value);
+				if (StringHelper.EqualsIgnoreCase(pseudo.GetColumnName(), "CAMLQuery")) client.SetQuery(value);
 				else client.Config(pseudo.GetColumnName() + "=" + value);
 			}
 			int pageSize = connection.GetIntProperty("PageSize", 1000);

@@ -17,10 +17,7 @@ namespace ODataProvider
 		}
 
 		/// <summary>The message of an error ("" for none).</summary>
-		public static string GetExceptionMessage(Exception error) { return WL(error); }
-
-		/// <summary>The message of an error ("" for none).</summary>
-		public static string GetMessage(Exception error) { return WL(error); }
+		public static string GetExceptionMessage(Exception error) { return GetMessage(error); }
 
 		/// <summary>The text split at the separator, each part trimmed when asked; empty parts left out.</summary>
 		public static string[] Split(string text, bool trim, char separator)
@@ -36,7 +33,7 @@ namespace ODataProvider
 		}
 
 		/// <summary>A yes/no text (true, yes, on, 1 and their opposites), else the default.</summary>
-		public static bool ParseBool(string text, bool defaultValue) { return sh(text, defaultValue); }
+		public static bool ParseBool(string text, bool defaultValue) { return ToBool(text, defaultValue); }
 	}
 
 	internal static class ValueListReadExtensions
@@ -454,7 +451,7 @@ namespace ODataProvider
 		public long w;
 
 		/// <summary>Whether more than the seconds have passed since the value was stored.</summary>
-		public bool IsExpired(int seconds) { return ArrayHelper.O() - w > seconds * 1000L; }
+		public bool IsExpired(int seconds) { return ArrayHelper.CurrentTimeMillis() - w > seconds * 1000L; }
 	}
 }
 
@@ -476,7 +473,7 @@ namespace ODataProvider
 	internal static partial class StringHelper
 	{
 		/// <summary>Whether the text begins with the prefix (case ignored when asked).</summary>
-		public static bool u(string text, string prefix, bool ignoreCase)
+		public static bool StartsWith(string text, string prefix, bool ignoreCase)
 		{
 			return text != null && prefix != null && text.StartsWith(prefix, ignoreCase ? StringComparison.OrdinalIgnoreCase : StringComparison.Ordinal);
 		}

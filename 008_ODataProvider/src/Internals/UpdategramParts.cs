@@ -160,7 +160,7 @@ namespace ODataProvider
 		private static readonly System.Text.RegularExpressions.Regex reference = new System.Text.RegularExpressions.Regex("&(#x[0-9a-fA-F]+|#[0-9]+|lt|gt|amp|quot|apos);");
 
 		/// <summary>A text with its XML character and entity references replaced by their characters.</summary>
-		public static string bE(string text)
+		public static string DecodeXmlEntities(string text)
 		{
 			if (text == null) return null;
 			return reference.Replace(text, delegate (System.Text.RegularExpressions.Match m)
@@ -178,12 +178,6 @@ namespace ODataProvider
 				return char.ConvertFromUtf32(code);
 			});
 		}
-	}
-
-	internal static partial class TextHelper
-	{
-		/// <summary>The part of the text from start on.</summary>
-		public static string a(string text, int start) { return text.Substring(start); }
 	}
 
 	/// <summary>Makes the statement of a query text on a connection (as a command's statement is made).</summary>

@@ -10,10 +10,10 @@ namespace ODataProvider{
 			this.context = a;
 			DocumentBatch enclosure = new DocumentBatch(this);
 			SharePointConnectionBuilder.WriteBaseOptions(a, enclosure);
-			bool flag = StringHelper.b();
+			bool flag = StringHelper.IsGoogleAppEngine();
 			if (flag)
 			{
-				StringHelper.UL(a, null);
+				StringHelper.ApplyCertificateFilter(a, null);
 				enclosure.JP("UsePlatformHTTPClient=true");
 			}
 
@@ -67,7 +67,7 @@ namespace ODataProvider{
 
 		public string GetDescriptor()
 		{
-   string result = "<mirorel:info description='Adds a document to the specified document library.' >" + DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias) + SharePointConnectionBuilder.FullInputsSchema + SharePointConnectionBuilder.LibraryInputSchema + "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><input name=file           desc='The path of the file to be added.' req='true'/><input name=name           desc='The name assigned to the new file.' /><input name=comment           desc='The comment of the new file.' default=''/><output name=result        desc='Boolean value indicating whether the operation was successful.' /></mirorel:info>";
+   string result = "<mirorel:info description='Adds a document to the specified document library.' >" + DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias) + SharePointConnectionBuilder.FullInputsSchema + SharePointConnectionBuilder.LibraryInputSchema + "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><input name=file           desc='The path of the file to be added.' req='true'/><input name=name           desc='The name assigned to the new file.' /><input name=comment           desc='The comment of the new file.' default=''/><output name=result        desc='Boolean value indicating whether the operation was successful.' /></mirorel:info>";
    return result;
   }
 
@@ -99,7 +99,7 @@ namespace ODataProvider{
 		{
 			try
 			{
-				e[0] = CertificateFilter.F(context, a, e[0]);
+				e[0] = CertificateFilter.AcceptsCertificate(context, a, e[0]);
 			}
 			catch (Exception)
 			{
@@ -129,10 +129,10 @@ namespace ODataProvider{
 			this.context = a;
 			DocumentBatch enclosure = new DocumentBatch(this);
 			SharePointConnectionBuilder.WriteBaseOptions(a, enclosure);
-			bool flag = StringHelper.b();
+			bool flag = StringHelper.IsGoogleAppEngine();
 			if (flag)
 			{
-				StringHelper.UL(a, null);
+				StringHelper.ApplyCertificateFilter(a, null);
 				enclosure.JP("UsePlatformHTTPClient=true");
 			}
 
@@ -155,7 +155,7 @@ namespace ODataProvider{
 
 		public string GetDescriptor()
 		{
-   string result = "<mirorel:info desc='Adds a folder to a document library on a SharePoint site.'>" + DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias) + SharePointConnectionBuilder.FullInputsSchema + SharePointConnectionBuilder.LibraryInputSchema + "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><input name=name\t\t\tdesc='Name of the folder that the document is being added to.' req='true'/><output name=result  desc='Boolean value indicating whether the operation was successful.' /></mirorel:info>";
+   string result = "<mirorel:info desc='Adds a folder to a document library on a SharePoint site.'>" + DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias) + SharePointConnectionBuilder.FullInputsSchema + SharePointConnectionBuilder.LibraryInputSchema + "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><input name=name\t\t\tdesc='Name of the folder that the document is being added to.' req='true'/><output name=result  desc='Boolean value indicating whether the operation was successful.' /></mirorel:info>";
    return result;
   }
 
@@ -187,7 +187,7 @@ namespace ODataProvider{
 		{
 			try
 			{
-				e[0] = CertificateFilter.F(context, a, e[0]);
+				e[0] = CertificateFilter.AcceptsCertificate(context, a, e[0]);
 			}
 			catch (Exception)
 			{

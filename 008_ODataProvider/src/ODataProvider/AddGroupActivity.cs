@@ -11,8 +11,8 @@ public void Execute(CommandArguments args) {
 context=args;
 batch=new DirectoryBatch();
 SharePointConnectionBuilder.WriteOptionsPrefixed(args,batch);
-if(StringHelper.b()){
-StringHelper.UL(args,null);
+if(StringHelper.IsGoogleAppEngine()){
+StringHelper.ApplyCertificateFilter(args,null);
 batch.pv("UsePlatformHTTPClient=true");
 }
 try{
@@ -52,7 +52,7 @@ SharePointConnectionBuilder.LogDiagnosticsPrefixed(args,batch);
 }
 public string GetDescription() {
 return "<mirorel:info desc='Adds groups to the SharePoint site.'>"
-+DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias)
++DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias)
 +SharePointConnectionBuilder.FullInputsSchema
 +"<input name=name#               desc='The name of the role to be added.' required='true'/><input name=description#        desc='A description for the role.' /><input name=ownerlogin#         desc='The user name of the owner of the group. This value should be in the format: DOMAIN\\username.' /><input name=ownertype#          desc='The type of owner. User or group.' /><input name=defaultlogin# \t    desc='The user name of the default user for the group. This value should be in the format: DOMAIN\\username.' /><input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><output name=description        desc='A description of the group.' /><output name=name               desc='The name of the group.' /><output name=ownerlogin         desc='The user name of the owner of the group. This value should be in the format: DOMAIN\\username.' /><output name=ownertype          desc='The type of owner. User or group.' /><output name=defaultlogin \t    desc='The user name of the default user for the group. This value should be in the format: DOMAIN\\username.' /></mirorel:info>";
 }}}

@@ -9,10 +9,10 @@ namespace ODataProvider{
 			this.context = a;
 			IOptionWriterPublic enclosure = new IOptionWriterPublic(this);
 			SharePointConnectionBuilder.WriteOptionsPublic(a, enclosure);
-			bool flag = StringHelper.b();
+			bool flag = StringHelper.IsGoogleAppEngine();
 			if (flag)
 			{
-				StringHelper.UL(a, null);
+				StringHelper.ApplyCertificateFilter(a, null);
 				enclosure.Pe("UsePlatformHTTPClient=true");
 			}
 
@@ -74,7 +74,7 @@ namespace ODataProvider{
 
 		protected internal virtual String BuildDescriptorXml()
 		{
-   string result = "<mirorel:info desc='Add an attachment to a SharePoint list item.'>" + DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias) + SharePointConnectionBuilder.FullInputsSchema + SharePointConnectionBuilder.ListInputSchema + "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><input name=file          desc='The path of the local file to be added.'/><input name=itemid        desc='The id of the item in the list to list attachments for.' required='true' /><output name=url          desc='The url of the attachment.'/><output name=result       desc='Whether or not the request succeeded.'/></mirorel:info>";
+   string result = "<mirorel:info desc='Add an attachment to a SharePoint list item.'>" + DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias) + SharePointConnectionBuilder.FullInputsSchema + SharePointConnectionBuilder.ListInputSchema + "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><input name=file          desc='The path of the local file to be added.'/><input name=itemid        desc='The id of the item in the list to list attachments for.' required='true' /><output name=url          desc='The url of the attachment.'/><output name=result       desc='Whether or not the request succeeded.'/></mirorel:info>";
    return result;
   }
 
@@ -100,7 +100,7 @@ namespace ODataProvider{
 		{
 			try
 			{
-				e[0] = CertificateFilter.F(context, a, e[0]);
+				e[0] = CertificateFilter.AcceptsCertificate(context, a, e[0]);
 			}
 			catch (Exception)
 			{

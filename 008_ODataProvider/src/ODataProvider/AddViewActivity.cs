@@ -9,8 +9,8 @@ public void Execute(CommandArguments args) {
 context=args;
 IOptionWriterBy writer=new IOptionWriterBy(this);
 SharePointConnectionBuilder.WriteOptionsBy(args,writer);
-if(StringHelper.b()){
-StringHelper.UL(args,null);
+if(StringHelper.IsGoogleAppEngine()){
+StringHelper.ApplyCertificateFilter(args,null);
 writer.By("UsePlatformHTTPClient=true");
 }
 // All view settings are placed on the writer before the request is sent.
@@ -18,7 +18,7 @@ writer.Bg(args.DL("list"));
 writer.Bk(args.DL("name"));
 writer.Bn(args.DL("fields"));
 // A missing or unparsable isdefault is treated as false.
-writer.Bt(StringHelper.sh(args.DL("isdefault"),false));
+writer.Bt(StringHelper.ToBool(args.DL("isdefault"),false));
 writer.BM(args.DL("query"));
 writer.Bo(args.DL("type"));
 try {
@@ -44,7 +44,7 @@ throw new ClientException(ex);
 }
 public string GetDescription() {
 return "<mirorel:info description='Adds a document to the specified document library.' >"
-+DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias)
++DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias)
 +SharePointConnectionBuilder.FullInputsSchema
 +"<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><input name=name             desc='The name of the view.' required='true'/><input name=list             desc='The list to add the view to.' required='true'/><input name=fields           desc='Fields the view exposes.'/><input name=isdefault        desc='Boolean indicating if the view is the default view.' default='false'/><input name=query            desc='A query for the view.'/><input name=type             desc='The type view.' values='CALENDAR, GRID, HTML' default='HTML' /><output name=result          desc='Boolean value indicating whether the operation was successful.' /><output name=viewid          desc='The id of the view.'/><output name=name            desc='The name of the view.' required='true'/><output name=list            desc='The list to add the view to.' required='true'/><output name=fields          desc='Fields the view exposes.'/><output name=isdefault       desc='Boolean indicating if the view is the default view.' default='false'/><output name=query           desc='A query for the view.'/><output name=type            desc='The type view.' values='Calendar, Grid, Html' default='Html'/></mirorel:info>";}
 public void IJ(int index,string text){
@@ -54,7 +54,7 @@ public void IJ(int index,string text){
 /// </summary>
 public void OnResponseData(byte[] data,string first,string second,string third,bool[]accepted){
 try {
-accepted[0]=CertificateFilter.F(context,data,accepted[0]);
+accepted[0]=CertificateFilter.AcceptsCertificate(context,data,accepted[0]);
 }catch(System.Exception) {
 accepted[0]=false;
 }

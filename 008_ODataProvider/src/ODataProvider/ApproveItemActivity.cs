@@ -9,8 +9,8 @@ public void Execute(CommandArguments args) {
 context=args;
 IOptionWriterPublic writer=new IOptionWriterPublic(this);
 SharePointConnectionBuilder.WriteOptionsPublic(args,writer);
-if(StringHelper.b()){
-StringHelper.UL(args,null);
+if(StringHelper.IsGoogleAppEngine()){
+StringHelper.ApplyCertificateFilter(args,null);
 writer.Pe("UsePlatformHTTPClient=true");
 }
 writer.X(args.DL("list"));
@@ -34,7 +34,7 @@ if(status.Equals("approved"))writer.i(row, "0");
 else if(status.Equals("rejected"))writer.i(row, "1");
 else if(status.Equals("pending"))writer.i(row, "2");
 // A missing comment becomes an empty string before it is passed on.
-var comments=StringHelper.bW(StringHelper.sB(args.DL("comments"),""));
+var comments=StringHelper.EscapeXml(StringHelper.IfEmpty(args.DL("comments"),""));
 writer.m(row, 2);
 writer.e(row, "_ModerationComments");
 writer.i(row, comments);
@@ -49,7 +49,7 @@ args.Lv("Successfully performing approval item on "+args.DL("list"),null);
 }
 public string GetDescription() {
 return "<mirorel:info desc='Performing approval of an item/folder in a list on a SharePoint site.'>"
-+DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias)
++DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias)
 +SharePointConnectionBuilder.FullInputsSchema
 +SharePointConnectionBuilder.ListInputSchema
 +"<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><input name=itemid            desc='The ID of the item to update. This can be obtained by a previous call to the &apos;ListItems&apos; operation.' required=true /><input name=status            desc='The status of the item to update.' default='Approved' values='Approved,Rejected,Pending' required='true' /><input name=comments          desc='The comments of this approval.' /><output name=result           desc='Boolean value indicating whether the operation was successful.' /></mirorel:info>";
@@ -65,7 +65,7 @@ public void WriteTriple(int index,string first,string second,string third) {
 /// </summary>
 public void WritePacked(byte[]data,string first,string second,string third,bool[]accepted){
 try {
-accepted[0]=CertificateFilter.F(context,data,accepted[0]);
+accepted[0]=CertificateFilter.AcceptsCertificate(context,data,accepted[0]);
 }catch(System.Exception){
 accepted[0]=false;
 }

@@ -34,7 +34,7 @@ namespace ODataProvider
             {
                 foreach (string str in a2)
                 {
-                    if (TextHelper.e(str, "NULL_VALUE"))
+                    if (TextHelper.EqualsIgnoreCase(str, "NULL_VALUE"))
                     {
                         this.handleNullValues = true;
                     }
@@ -296,7 +296,7 @@ namespace ODataProvider
                     if (this.errors[index] != null)
                     {
                         entry.Add(this.errors[index].a());
-                        entry.Add(StringHelper.WL(this.errors[index]));
+                        entry.Add(StringHelper.GetMessage(this.errors[index]));
                     }
                 }
                 info.F(ConnectionInfo.E, entry);

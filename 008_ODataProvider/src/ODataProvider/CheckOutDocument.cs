@@ -20,12 +20,12 @@ private CommandArguments context;
             DocumentBatch batch = new DocumentBatch(this);
             SharePointConnectionBuilder.WriteBaseOptions(args, batch);
 
-            // When StringHelper.b() is true, the batch is switched to the platform HTTP client
+            // When StringHelper.IsGoogleAppEngine() is true, the batch is switched to the platform HTTP client
             // before any request is made.
-            bool onPlatform = StringHelper.b();
+            bool onPlatform = StringHelper.IsGoogleAppEngine();
             if (onPlatform)
             {
-                StringHelper.UL(args, null);
+                StringHelper.ApplyCertificateFilter(args, null);
                 batch.JP("UsePlatformHTTPClient=true");
             }
 
@@ -48,7 +48,7 @@ private CommandArguments context;
         public string GetDescription()
         {
             return "<mirorel:info description='Checks out a document from the specified document library.' >" + 
-                   DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias) +
+                   DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias) +
                    SharePointConnectionBuilder.FullInputsSchema + SharePointConnectionBuilder.LibraryInputSchema +
                    "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />" +
                    "<input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>" + 
@@ -77,13 +77,13 @@ private CommandArguments context;
 
         /// <summary>
         /// accept[0] carries the current decision in and the final decision out. If
-        /// CertificateFilter.F throws, the exception is swallowed and accept[0] is set to false so
+        /// CertificateFilter.AcceptsCertificate throws, the exception is swallowed and accept[0] is set to false so
         /// the certificate is rejected.
         /// </summary>
         public void WriteFlagged(byte[] certificate, string name, string description, string detail, bool[] accept)
         {
             try {
-                accept[0] = CertificateFilter.F(context, certificate, accept[0]);
+                accept[0] = CertificateFilter.AcceptsCertificate(context, certificate, accept[0]);
             } catch (Exception ex) {
                 accept[0] = false;
             }

@@ -74,7 +74,7 @@ namespace ODataProvider
                 // The cache key combines the resolved table's full name with the column name, e.g.
                 // "Tasks[Title]", so each source column is normalized once and always gets the
                 // same result.
-                var text2 = StringHelper.GO(resolvedTable.GetFullName() + "[" + text + "]");
+                var text2 = StringHelper.ToLowerCase(resolvedTable.GetFullName() + "[" + text + "]");
                 flag = !cache.ContainsKey(text2);
                 string text3;
                 if (!flag)
@@ -171,7 +171,7 @@ namespace ODataProvider
             {
                 // For example, with a limit of 8, "Description" with vowels removed becomes
                 // "Dscrptn" (7 characters) and is kept as it is.
-                text = TextHelper.a(text, 0, maximumLength);
+                text = TextHelper.Substring(text, 0, maximumLength);
             }
 
             flag = IsConflicting(cache, table, text);
@@ -187,7 +187,7 @@ namespace ODataProvider
                     array[0] = columnName;
                     // Null comes back only after ResolveConflict has trimmed the name down to
                     // empty without finding a free suffix.
-                    throw ErrorFactory2.e(text3, text4, array);
+                    throw ErrorFactory2.Create(text3, text4, array);
                 }
             }
 
@@ -218,18 +218,18 @@ namespace ODataProvider
             {
                 // A conflict counts only for cache entries from the same table: a key starting
                 // with "<table>[" whose stored value equals the candidate name.
-                string text = StringHelper.GO(table.GetFullName() + "[");
+                string text = StringHelper.ToLowerCase(table.GetFullName() + "[");
                 KeyEnumerator enumerator = cache.b();
                 while (enumerator.Dn())
                 {
                     string text2 = (string)enumerator.DS();
                     string current = cache.e(text2);
-                    var sameName = StringHelper.sN(normalized, current);
+                    var sameName = StringHelper.EqualsIgnoreCase(normalized, current);
                     flag = !sameName || !(text2.Length > text.Length);
                     if (!flag)
                     {
-                        var text3 = TextHelper.a(text2, 0, text.Length);
-                        flag = !StringHelper.sN(text, text3);
+                        var text3 = TextHelper.Substring(text2, 0, text.Length);
+                        flag = !StringHelper.EqualsIgnoreCase(text, text3);
                         if (!flag)
                         {
                             return true;
@@ -272,7 +272,7 @@ namespace ODataProvider
             // Drops the last character and tries numeric suffixes 0, 1, 2… while the number's
             // digits fit in the remaining length; once they no longer fit, it drops another
             // character and starts again.
-            var shortened = TextHelper.a(normalized, 0, normalized.Length - 1);
+            var shortened = TextHelper.Substring(normalized, 0, normalized.Length - 1);
             int available = maximumLength > 0 ? maximumLength - shortened.Length : int.MaxValue;
             int num = 0;
             while (true)

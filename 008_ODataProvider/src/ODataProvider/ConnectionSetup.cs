@@ -32,7 +32,7 @@ namespace ODataProvider {
       }
       if (!StringHelper.GD(conn.GetConnectionProperty("usesso"))) {
         properties.AI("usesso", conn.GetConnectionProperty("usesso"));
-        useSso = StringHelper.sh(conn.GetConnectionProperty("usesso"), false);
+        useSso = StringHelper.ToBool(conn.GetConnectionProperty("usesso"), false);
       }
       if (!StringHelper.GD(conn.GetConnectionProperty("authscheme"))) {
         authScheme = conn.GetConnectionProperty("authscheme").ToUpper();
@@ -241,7 +241,7 @@ namespace ODataProvider {
       connection.SetConnectionProperty("_subsite", BatchOperation.GetParentPath(library));
       this.copyCompleted = false;
       BuilderState request = SessionFactory.CreateSession();
-      this.returnId = StringHelper.sh(args.GetVariable("ReturnID"),false);
+      this.returnId = StringHelper.ToBool(args.GetVariable("ReturnID"),false);
       int metadataCount = args.GetVariableIndex("MetadataName");
       if (this.returnId) {
         request.AI("ReturnID", "True");
@@ -323,7 +323,7 @@ namespace ODataProvider {
         }
         result = values;
       } catch (Exception ex) {
-        throw ErrorMessages.CreateError("SharePoint Exception", ErrorFormatter.X(ex), new string[0]);
+        throw ErrorMessages.CreateError("SharePoint Exception", ErrorFormatter.GetMessage(ex), new string[0]);
       }
       return result;
     }
@@ -377,7 +377,7 @@ namespace ODataProvider {
       }
       if (sqlQueryStatement != null) {
         executed = true;
-        bool useDisplayNames = StringHelper.sh(this.Connection.GetConnectionProperty("UseDisplayNames"), false);
+        bool useDisplayNames = StringHelper.ToBool(this.Connection.GetConnectionProperty("UseDisplayNames"), false);
         string tempTable = "";
         tempTable = sqlQueryStatement.GetTableName();
         if (tempTable.Equals("")) {
@@ -393,7 +393,7 @@ namespace ODataProvider {
         try {
           columnsAndTypes = connectionInfo.i(tempTable);
         } catch (Exception ex) {
-          throw new CompileException("", ErrorFormatter.X(ex));
+          throw new CompileException("", ErrorFormatter.GetMessage(ex));
         }
         try {
           TableInfoList tables = new TableInfoList(this.Connection.GetTables(null, null, null));
@@ -403,7 +403,7 @@ namespace ODataProvider {
             listName = tables.GetExtraInfo6(listName, "internaltablename");
           }
         } catch (Exception ex) {
-          throw ErrorMessages.CreateError("SharePoint Exception", ErrorFormatter.X(ex), new string[0]);
+          throw ErrorMessages.CreateError("SharePoint Exception", ErrorFormatter.GetMessage(ex), new string[0]);
         }
         this.RequestData.AI("List", listName);
         this.RequestData.AI("ItemCount",string.Concat(columnsAndTypes.Length));
@@ -476,7 +476,7 @@ namespace ODataProvider {
       try {
         connectionInfo.q(definition);
       } catch (Exception ex) {
-        throw new CompileException("", ErrorFormatter.X(ex));
+        throw new CompileException("", ErrorFormatter.GetMessage(ex));
       }
       string strSoapResponse = ((PropertyBag)responses.vS(0)).m("soapresponse");
       this.PendingErrors.Clear();
@@ -500,14 +500,14 @@ namespace ODataProvider {
         bool success = errorCodeText.Equals("0x00000000");
         // The "0x" prefix is stripped before the hex value is parsed.
         if (errorCodeText.IndexOf("0x") == 0) {
-          errorCodeText = TextHelper.a(errorCodeText, 2);
+          errorCodeText = TextHelper.Substring(errorCodeText, 2);
         }
         int errorCode = (int)ByteEncoding.XK(errorCodeText);
         string errorText = result.Dk("errortext");
         string errorDescription = errorText;
         // The method ID has the form "<id>,<command>", and the part before the first comma is the
         // item ID. For example, "5,Update" yields "5". With no comma, IndexOf returns -1.
-        string itemId = TextHelper.a(methodId, 0, methodId.IndexOf(","));
+        string itemId = TextHelper.Substring(methodId, 0, methodId.IndexOf(","));
         BuilderState resultRow = SessionFactory.CreateSession();
         resultRow.DB(true);
         EventQueue values = new EventQueue();
@@ -532,7 +532,7 @@ namespace ODataProvider {
         try {
           connectionInfo.b("LastResultInfo", resultRow);
         } catch (Exception ex) {
-          throw new CompileException("", ErrorFormatter.X(ex));
+          throw new CompileException("", ErrorFormatter.GetMessage(ex));
         }
       }
     }
@@ -552,7 +552,7 @@ namespace ODataProvider {
           columnMap.s(columnName.ToLower(), value);
         }
       } catch (Exception ex) {
-        throw ErrorMessages.CreateError("SharePoint Exception", ErrorFormatter.X(ex), new string[0]);
+        throw ErrorMessages.CreateError("SharePoint Exception", ErrorFormatter.GetMessage(ex), new string[0]);
       }
       return columnMap;
     }
@@ -568,7 +568,7 @@ namespace ODataProvider {
       } else {
         int num = value.IndexOf(";#");
         if (num >= 0) {
-          value = TextHelper.a(value, 0, num + 2);
+          value = TextHelper.Substring(value, 0, num + 2);
         }
         result = value;
       }
@@ -582,7 +582,7 @@ namespace ODataProvider {
     protected internal static string GetLeafName(string path) {
       string result;
       if (path.Contains("/")) {
-        path = TextHelper.a(path, path.LastIndexOf('/') + 1, path.Length);
+        path = TextHelper.Substring(path, path.LastIndexOf('/') + 1, path.Length);
       }
       result = path;
       return result;
@@ -595,7 +595,7 @@ namespace ODataProvider {
     protected internal static string GetParentPath(string path) {
       string result;
       if (!StringHelper.GD(path) && path.Contains("/")) {
-        result = TextHelper.a(path, 0, path.LastIndexOf("/"));
+        result = TextHelper.Substring(path, 0, path.LastIndexOf("/"));
       } else {
         result = "";
       }
@@ -629,7 +629,7 @@ namespace ODataProvider {
         args.SetContextValue("query", SqlParser.Parse(sqlBuilder.Build()));
         ((BusItemCaller)args).CallWithInput((ConnectionCommandBase)new ListUpdateOperation(), request);
       } catch (Exception ex) {
-        throw ErrorMessages.CreateError("SharePoint Exception", ErrorFormatter.X(ex), new string[0]);
+        throw ErrorMessages.CreateError("SharePoint Exception", ErrorFormatter.GetMessage(ex), new string[0]);
       }
     }
       
@@ -642,7 +642,7 @@ namespace ODataProvider {
       if (StringHelper.GD(value)) {
         array = new string[0];
       } else {
-        if (!StringHelper.GT(value).StartsWith("<VALUES>")) {
+        if (!StringHelper.ToUpperCase(value).StartsWith("<VALUES>")) {
           array = new string[]
           {
             value
@@ -834,7 +834,7 @@ namespace ODataProvider {
       column.Type = row.Dk("type");
       column.Name = row.Dk("name");
       column.DisplayName = row.Dk("displayname");
-      column.IsRequired = StringHelper.sh(row.Dk("isrequired"), false);
+      column.IsRequired = StringHelper.ToBool(row.Dk("isrequired"), false);
       column.Description = "An automatically generated column representing the " + column.DisplayName + " field in SharePoint.";
       this.columns.Add(column);
     }

@@ -20,8 +20,8 @@ namespace ODataProvider
             this.context = args;
             DocumentBatch batch = new DocumentBatch(this);
             SharePointConnectionBuilder.WriteBaseOptions(args, batch);
-            // Refused up front when StringHelper.b() is true, before any request is sent.
-            if (StringHelper.b())
+            // Refused up front when StringHelper.IsGoogleAppEngine() is true, before any request is sent.
+            if (StringHelper.IsGoogleAppEngine())
                 throw ErrorMessages.CreateError("SharePointException", "This operation is not supported in the GAE platform.", new object[0]);
             try
             {
@@ -41,15 +41,15 @@ namespace ODataProvider
 
                 // One trailing slash is dropped so that the same site written with or without it
                 // compares equal below. For example, "sites/a/" becomes "sites/a".
-                source.q = source_base_path.EndsWith("/") ? TextHelper.a(source_base_path, 0, source_base_path.Length - 1) : source_base_path;
-                target.q = target_base_path.EndsWith("/") ? TextHelper.a(target_base_path, 0, target_base_path.Length - 1) : target_base_path;
+                source.q = source_base_path.EndsWith("/") ? TextHelper.Substring(source_base_path, 0, source_base_path.Length - 1) : source_base_path;
+                target.q = target_base_path.EndsWith("/") ? TextHelper.Substring(target_base_path, 0, target_base_path.Length - 1) : target_base_path;
 
                 batch.Js(source.q);
                 batch.s(source.I);
 
                 // When the two base paths differ, the document is staged through a local temp
                 // file. When they match, a single batch call takes both the source and the target.
-                if (!StringHelper.sN(source.q, target.q))
+                if (!StringHelper.EqualsIgnoreCase(source.q, target.q))
                 {
                     // A fresh GUID in the file name keeps concurrent copies from sharing a temp
                     // file.
@@ -83,8 +83,8 @@ namespace ODataProvider
                 args.LD("result", "true");
 
                 // Both checks must pass: ReturnID must be non-empty and must equal "true" by
-                // StringHelper.sN. Otherwise no item fields or ID are returned.
-                if (!StringHelper.GD(args.DL("ReturnID")) && StringHelper.sN(args.DL("ReturnID"), "true"))
+                // StringHelper.EqualsIgnoreCase. Otherwise no item fields or ID are returned.
+                if (!StringHelper.GD(args.DL("ReturnID")) && StringHelper.EqualsIgnoreCase(args.DL("ReturnID"), "true"))
                 {
                     BuilderState parser = SharePointConnectionBuilder.RunRequest(context, batch.JP("TransferredData"));
                     string[] dataKeys = parser.Dw();
@@ -92,7 +92,7 @@ namespace ODataProvider
                     {
                         // Every returned key is output under its own name. The document_name value
                         // is additionally exposed as FileRef.
-                        if (StringHelper.sN("document_name", key))
+                        if (StringHelper.EqualsIgnoreCase("document_name", key))
                         {
                             args.LD("FileRef", parser.Dk(key));
                         }
@@ -135,7 +135,7 @@ namespace ODataProvider
         public string GetDescription()
         {
             return "<mirorel:info description='Downloads a document from the specified document library.' >" +
-                   DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias) +
+                   DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias) +
                    SharePointConnectionBuilder.FullInputsSchema + SharePointConnectionBuilder.LibraryInputSchema +
                    "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />" +
                    "<input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>" +
@@ -166,12 +166,12 @@ namespace ODataProvider
         {}
 
         /// <summary>
-        /// As in the check-out command, any exception from CertificateFilter.F is swallowed, and
+        /// As in the check-out command, any exception from CertificateFilter.AcceptsCertificate is swallowed, and
         /// accept[0] is set to false so the certificate is rejected.
         /// </summary>
         public void WriteFlagged(byte[] certificate, string name, string description, string detail, bool[] accept)
         {
-            try { accept[0] = CertificateFilter.F(context, certificate, accept[0]); }
+            try { accept[0] = CertificateFilter.AcceptsCertificate(context, certificate, accept[0]); }
             catch (Exception ex) { accept[0] = false; }
         }
 

@@ -9,15 +9,15 @@ public void Execute(CommandArguments args) {
 context=args;
 IOptionWriterGc writer=new IOptionWriterGc(this);
 SharePointConnectionBuilder.WriteOptionsGc(args,writer);
-if(StringHelper.b()){
-StringHelper.UL(args,null);
+if(StringHelper.IsGoogleAppEngine()){
+StringHelper.ApplyCertificateFilter(args,null);
 writer.Gc("UsePlatformHTTPClient=true");
 }
 var listName=args.DL("list");
 try {
 // The template name is mapped to its numeric id before the list is created, so an unknown name
 // fails here, before any property is set.
-writer.u(listName,args.DL("description"),BooleanParser.m(SharePointConnectionBuilder.GetListTemplateId(args.DL("template"))));
+writer.u(listName,args.DL("description"),BooleanParser.ParseLong(SharePointConnectionBuilder.GetListTemplateId(args.DL("template"))));
 SharePointConnectionBuilder.LogDiagnosticsGc(args, writer);
 // Each property is sent only when its input is non-empty, so unset inputs keep the server defaults
 // for the new list.
@@ -72,7 +72,7 @@ args.Lv("Successfully created list "+args.DL("list"),null);
 }
 public string GetDescription() {
 return "<mirorel:info desc='Creates a list on a SharePoint site.'>"
-+DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias)
++DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias)
 +SharePointConnectionBuilder.FullInputsSchema
 +SharePointConnectionBuilder.ListInputSchema
 +"<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><input name=template        desc='The name of the template to use for the list creation.' values='"
@@ -98,7 +98,7 @@ public void WriteBulkQuad(string first, string second, string third, string four
 /// </summary>
 public void WriteBulkFlagged(byte[] data, string first, string second, string third, bool[] accepted) {
 try {
-accepted[0]=CertificateFilter.F(context,data,accepted[0]);
+accepted[0]=CertificateFilter.AcceptsCertificate(context,data,accepted[0]);
 }catch(System.Exception) {
 accepted[0]=false;
 }

@@ -7,7 +7,7 @@ namespace ODataProvider
 
 		public static void SetIntegerBuffer(ByteBuffer num, int value)
 		{
-			num.a(CryptoFactory.JZ(value));
+			num.a(CryptoFactory.ToBigEndianBytes(value));
 		}
 
 		public static void HashBlock(HashAlgorithm md, byte[] amt, int len, bool flag, ByteBuffer ktD)
@@ -18,7 +18,7 @@ namespace ODataProvider
 				if (flag2)
 				{
 					md.TransformFinalBlock(amt, 0, len);
-					ktD.X(CryptoFactory.Z(md), CryptoFactory.b(md));
+					ktD.X(CryptoFactory.GetHash(md), CryptoFactory.GetHashLength(md));
 				}
 				else
 				{
@@ -84,7 +84,7 @@ namespace ODataProvider
 
 		public static void EncodeIntoBuffer(byte[] amt, int len, ByteBuffer ktD)
 		{
-			ktD.K(ByteUtils.Jb(ByteUtils.s(8, amt, 0, len, true)));
+			ktD.K(ByteUtils.ToAsciiText(ByteUtils.Encode(8, amt, 0, len, true)));
 		}
 
 		public static bool IsAlphanumeric(char c)
@@ -126,7 +126,7 @@ namespace ODataProvider
 			{
 				return;
 			}
-			ktD.a(ByteUtils.IB(8, ByteUtils.Jc(str)));
+			ktD.a(ByteUtils.Decode(8, ByteUtils.ToBytes(str)));
 		}
 
 		public static bool IsHexString(string str)
@@ -182,7 +182,7 @@ namespace ODataProvider
 		{
 			try
 			{
-				return CryptoFactory.Jb(alg);
+				return CryptoFactory.CreateAsymmetric(alg);
 			}
 			catch (CryptographicException ex)
 			{
@@ -193,7 +193,7 @@ namespace ODataProvider
 
 		public static void EncodeBytes(byte[] amt, int len, int offset, ByteBuffer ktD)
 		{
-			ktD.a(ByteUtils.b(8, amt, len, offset));
+			ktD.a(ByteUtils.EncodeUpperCase(8, amt, len, offset));
 		}
 
 		public static long GetFileLength(string fileName)

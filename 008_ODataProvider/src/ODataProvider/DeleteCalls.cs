@@ -13,9 +13,9 @@ namespace ODataProvider
 		public void Execute(CommandArguments args)
 		{
 			context = args;
-			if (StringHelper.b())
+			if (StringHelper.IsGoogleAppEngine())
 			{
-				StringHelper.UL(args, null);
+				StringHelper.ApplyCertificateFilter(args, null);
 			}
 			try
 			{
@@ -74,7 +74,7 @@ namespace ODataProvider
 		{
 			try
 			{
-				accepted[0] = CertificateFilter.F(context, data, accepted[0]);
+				accepted[0] = CertificateFilter.AcceptsCertificate(context, data, accepted[0]);
 			}
 			catch (Exception)
 			{

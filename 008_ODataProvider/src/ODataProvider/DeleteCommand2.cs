@@ -17,7 +17,7 @@ namespace ODataProvider
 			base.ValidateProvider();
 			if (r && !azl.NF(ProviderCapability.DELETE) && t.GetDelete() != null)
 			{
-				throw ErrorFactory2.e("DeleteStatement", "The provider does not allow the {0} operation.", "DELETE");
+				throw ErrorFactory2.Create("DeleteStatement", "The provider does not allow the {0} operation.", "DELETE");
 			}
 		}
 		/// <summary>
@@ -92,7 +92,7 @@ namespace ODataProvider
 		{
 			// Bulk mode needs the statement hint BULK_DELETE and a BatchOperationMode other than
 			// "General".
-			return StringHelper.sc(azl.Nc(t.GetStatement()), "BULK_DELETE") && !StringHelper.sN("General", azl.NU(DbOptions.BatchOperationMode));
+			return StringHelper.ContainsIgnoreCase(azl.Nc(t.GetStatement()), "BULK_DELETE") && !StringHelper.EqualsIgnoreCase("General", azl.NU(DbOptions.BatchOperationMode));
 		}
 	}
 }

@@ -37,9 +37,9 @@ namespace ODataProvider {
                     // These four server messages mean the record was not there; they become a
                     // ConnectorFaultException carrying the message, and any other failure is
                     // rethrown unchanged.
-                    flag = !StringHelper.WL(ex).Contains("Resource not found for the segment") && !StringHelper.WL(ex).Contains("The specified entity does not exist.") && !StringHelper.WL(ex).Contains("Resource could not be discovered.") && !StringHelper.WL(ex).Contains("Id is malformed.");
+                    flag = !StringHelper.GetMessage(ex).Contains("Resource not found for the segment") && !StringHelper.GetMessage(ex).Contains("The specified entity does not exist.") && !StringHelper.GetMessage(ex).Contains("Resource could not be discovered.") && !StringHelper.GetMessage(ex).Contains("Id is malformed.");
                     if (!flag) {
-                        throw new ConnectorFaultException(StringHelper.WL(ex));
+                        throw new ConnectorFaultException(StringHelper.GetMessage(ex));
                     } else {
                         throw ex;
                     }
@@ -60,10 +60,10 @@ namespace ODataProvider {
                 string tableName = table.GetTableName();
                 string tableHref = table.GetExtraInfo("other:TableHref");
                 string sourceTable = parser.GetDelete().GetSelect().GetTable().GetName();
-                string host = TextHelper.a(tableHref, tableHref.IndexOf("://") + 3);
+                string host = TextHelper.Substring(tableHref, tableHref.IndexOf("://") + 3);
                 flag = host.IndexOf("/") > -1;
                 if (flag) {
-                    host = TextHelper.a(host, 0, host.IndexOf("/"));
+                    host = TextHelper.Substring(host, 0, host.IndexOf("/"));
                 }
 
                 StringDictionary<string, ColumnMetadata> columns = new StringDictionary<string, ColumnMetadata>();
@@ -102,7 +102,7 @@ namespace ODataProvider {
                     // throws.
                     rows = StringHelper.GD(sourceTable) ? null : connectionInfo.i(sourceTable);
                 } catch (Exception ex) {
-                    throw new ClientException(ErrorFormatter.X(ex));
+                    throw new ClientException(ErrorFormatter.GetMessage(ex));
                 }
 
                 EventQueue keyValuesList = new EventQueue();
@@ -194,7 +194,7 @@ namespace ODataProvider {
                     connectionInfo.d("LastResultInfo");
                     connectionInfo.q(resultColumns);
                 } catch (Exception ex) {
-                    throw new ClientException(ErrorFormatter.X(ex));
+                    throw new ClientException(ErrorFormatter.GetMessage(ex));
                 }
 
                 int resultIndex = 0;
@@ -222,7 +222,7 @@ namespace ODataProvider {
                     try {
                         connectionInfo.b("LastResultInfo", resultRow);
                     } catch (Exception ex) {
-                        throw new CompileException("", ErrorFormatter.X(ex));
+                        throw new CompileException("", ErrorFormatter.GetMessage(ex));
                     }
 
                     resultIndex++;
@@ -233,7 +233,7 @@ namespace ODataProvider {
                     // failure earlier leaves it in place.
                     connectionInfo.d(sourceTable);
                 } catch (Exception ex) {
-                    throw new CompileException("", ErrorFormatter.X(ex));
+                    throw new CompileException("", ErrorFormatter.GetMessage(ex));
                 }
             }
         }

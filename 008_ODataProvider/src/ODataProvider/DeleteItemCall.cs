@@ -15,9 +15,9 @@ namespace ODataProvider
 			context = args;
 			IOptionWriterPublic request = new IOptionWriterPublic(this);
 			SharePointConnectionBuilder.WriteOptionsPublic(args, request);
-			if (StringHelper.b())
+			if (StringHelper.IsGoogleAppEngine())
 			{
-				StringHelper.UL(args, null);
+				StringHelper.ApplyCertificateFilter(args, null);
 				request.Pe("UsePlatformHTTPClient=true");
 			}
 			if (StringHelper.GD(args.DL("itemid")))
@@ -54,7 +54,7 @@ namespace ODataProvider
 
 		public string GetDescription()
 		{
-			return "<mirorel:info desc='Deletes an item from a list on a SharePoint site.'>" + DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias) + SharePointConnectionBuilder.FullInputsSchema + SharePointConnectionBuilder.ListInputSchema + "<input name=itemid desc='The ID of the item to delete.' required=true /><input name=fileref desc='A reference to the file to delete if deleting items from a document library.' /><output name=result desc='Boolean value indicating whether the operation was successful.' /></mirorel:info>";
+			return "<mirorel:info desc='Deletes an item from a list on a SharePoint site.'>" + DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias) + SharePointConnectionBuilder.FullInputsSchema + SharePointConnectionBuilder.ListInputSchema + "<input name=itemid desc='The ID of the item to delete.' required=true /><input name=fileref desc='A reference to the file to delete if deleting items from a document library.' /><output name=result desc='Boolean value indicating whether the operation was successful.' /></mirorel:info>";
 		}
 
 		public void WriteString(string text) { }
@@ -66,7 +66,7 @@ namespace ODataProvider
 		{
 			try
 			{
-				accepted[0] = CertificateFilter.F(context, data, accepted[0]);
+				accepted[0] = CertificateFilter.AcceptsCertificate(context, data, accepted[0]);
 			}
 			catch (Exception)
 			{

@@ -18,9 +18,9 @@ namespace ODataProvider
             // for the request.
             SharePointConnectionBuilder.WriteBaseOptions(args, batch);
 
-            if (StringHelper.b())
+            if (StringHelper.IsGoogleAppEngine())
             {
-                StringHelper.UL(args, null);
+                StringHelper.ApplyCertificateFilter(args, null);
                 batch.JP("UsePlatformHTTPClient=true");
             }
             // Splits the site URL, library and remote file into the parts the batch needs. The
@@ -47,7 +47,7 @@ namespace ODataProvider
 
         public string GetDefinition()
         {
-            string str = "<mirorel:info description='Removes the checkout lock on the document of the specified document library.' >" + DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias) + SharePointConnectionBuilder.FullInputsSchema + SharePointConnectionBuilder.LibraryInputSchema + "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><input name=remotefile           desc='The path of the file in server.' req='true'/><output name=result        desc='Boolean value indicating whether the operation was successful.' /></mirorel:info>";
+            string str = "<mirorel:info description='Removes the checkout lock on the document of the specified document library.' >" + DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias) + SharePointConnectionBuilder.FullInputsSchema + SharePointConnectionBuilder.LibraryInputSchema + "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><input name=remotefile           desc='The path of the file in server.' req='true'/><output name=result        desc='Boolean value indicating whether the operation was successful.' /></mirorel:info>";
             return str;
         }
 
@@ -78,7 +78,7 @@ namespace ODataProvider
         {
             try
             {
-                accept[0] = CertificateFilter.F(context, certificate, accept[0]);
+                accept[0] = CertificateFilter.AcceptsCertificate(context, certificate, accept[0]);
             }
             catch (Exception)
             {

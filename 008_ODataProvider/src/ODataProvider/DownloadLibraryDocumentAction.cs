@@ -17,7 +17,7 @@ namespace ODataProvider
 
             // Saving to the local file system is not supported on this platform, so the command
             // stops at once.
-            if (StringHelper.b())
+            if (StringHelper.IsGoogleAppEngine())
             {
                 throw ErrorMessages.CreateError("SharePoint Exception", "This operation is not supported in the GAE platform.", new object[0]);
             }
@@ -55,7 +55,7 @@ namespace ODataProvider
 
         public string GetDefinition()
         {
-            string str = "<mirorel:info description='Downloads a document from the specified document library.' >" + DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias) + SharePointConnectionBuilder.FullInputsSchema + SharePointConnectionBuilder.LibraryInputSchema + "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><input name=localfile      desc='The path of the file to be saved.' req='true'/><input name=remotefile     desc='The path of the file in the server.' req='true' /><output name=result        desc='Boolean value indicating whether the operation was successful.' /></mirorel:info>";
+            string str = "<mirorel:info description='Downloads a document from the specified document library.' >" + DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias) + SharePointConnectionBuilder.FullInputsSchema + SharePointConnectionBuilder.LibraryInputSchema + "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><input name=localfile      desc='The path of the file to be saved.' req='true'/><input name=remotefile     desc='The path of the file in the server.' req='true' /><output name=result        desc='Boolean value indicating whether the operation was successful.' /></mirorel:info>";
             return str;
         }
 
@@ -85,7 +85,7 @@ namespace ODataProvider
         {
             try
             {
-                accept[0] = CertificateFilter.F(context, certificate, accept[0]);
+                accept[0] = CertificateFilter.AcceptsCertificate(context, certificate, accept[0]);
             }
             catch (Exception)
             {

@@ -76,7 +76,7 @@ namespace ODataProvider {
             try {
                 byte[] certificateData = null;
                 if (!StringHelper.GD(certificate)){
-                    certificateData = StringHelper.WE(certificate);
+                    certificateData = StringHelper.ToUtf8Bytes(certificate);
                 } else{
                     certificateData = CryptoHelper2.Decrypt(StringHelper.Wq(keyPlaceholder), encryptedCertificate);
                 }
@@ -100,14 +100,14 @@ namespace ODataProvider {
             int queryStart = request.IndexOf('?');
             if (queryStart > 0){
                 bool encoded = request.IndexOf("&melmetro=true") > -1;
-                string query = TextHelper.a(request, request.IndexOf('?')+1, request.IndexOf(' ', queryStart));
+                string query = TextHelper.Substring(request, request.IndexOf('?')+1, request.IndexOf(' ', queryStart));
                 string[] pairs = StringHelper.Uw(query, '&');
                 for (int i = 0; i < pairs.Length; i++){
                     string[] pair = StringHelper.Uw(pairs[i], '=');
-                    string version = StringHelper.sB(this.context.GetVersion(), "1.0");
+                    string version = StringHelper.IfEmpty(this.context.GetVersion(), "1.0");
                     if ((version.Equals("1.0")&&pair[0].Equals("oauth_verifier"))||(version.Equals("2.0")&&pair[0].Equals("code"))){
                         try {
-                            string verifier = StringHelper.GN(pair[1]);
+                            string verifier = StringHelper.UrlDecode(pair[1]);
                             if (encoded){
                                 verifier = StringHelper.bY(verifier);
                             }
@@ -123,13 +123,13 @@ namespace ODataProvider {
         private void ParseResponseParameters(string request){
             int queryStart = request.IndexOf('?');
             if (queryStart > 0){
-                string query = TextHelper.a(request, request.IndexOf('?')+1, request.IndexOf(' ', queryStart));
+                string query = TextHelper.Substring(request, request.IndexOf('?')+1, request.IndexOf(' ', queryStart));
                 string[] pairs = StringHelper.jC(query, true, '&');
                 for (int i = 0; i < pairs.Length; i++){
                     string[] pair = StringHelper.jC(pairs[i], true, '=');
                     if (pair.Length > 1){
                         try {
-                            pair[1] = StringHelper.GN(pair[1]);
+                            pair[1] = StringHelper.UrlDecode(pair[1]);
                         } catch (CompileException){}
                         this.context.GetResponseParameters().s(pair[0], pair[1]);
                     }
@@ -140,20 +140,20 @@ namespace ODataProvider {
         private string ExtractAccessToken(string request){
             int queryStart = request.IndexOf('?');
             string accessToken = "";
-            string version = StringHelper.sB(this.context.GetVersion(), "1.0");
+            string version = StringHelper.IfEmpty(this.context.GetVersion(), "1.0");
             if (version.Equals("2.0")){
                 if (queryStart > 0){
                     bool encoded = request.IndexOf("&melmetro=true") > -1;
-                    string query = TextHelper.a(request, request.IndexOf('?')+1, request.IndexOf(' ', queryStart));
+                    string query = TextHelper.Substring(request, request.IndexOf('?')+1, request.IndexOf(' ', queryStart));
                     string[] pairs = StringHelper.Uw(query, '&');
                     for (int i = 0; i < pairs.Length; i++){
                         string[] pair = StringHelper.Uw(pairs[i], '=');
                         if (pair[0].Equals("access_token")){
                             try {
                                 if (encoded){
-                                    this.context.SetToken(StringHelper.bY(StringHelper.GN(pair[1])));
+                                    this.context.SetToken(StringHelper.bY(StringHelper.UrlDecode(pair[1])));
                                 } else{
-                                    this.context.SetToken(StringHelper.GN(pair[1]));
+                                    this.context.SetToken(StringHelper.UrlDecode(pair[1]));
                                 }
                             } catch (System.Exception){}
                             accessToken = pair[1];
@@ -161,13 +161,13 @@ namespace ODataProvider {
 
                         if (pair[0].Equals("refresh_token")){
                             try {
-                                this.context.SetRefreshToken(StringHelper.GN(pair[1]));
+                                this.context.SetRefreshToken(StringHelper.UrlDecode(pair[1]));
                             } catch (System.Exception){}
                         }
 
                         if (pair[0].Equals("expires_in")){
                             try {
-                                this.context.SetTokenExpiresIn(StringHelper.ss(StringHelper.GN(pair[1]), -1));
+                                this.context.SetTokenExpiresIn(StringHelper.ToInt(StringHelper.UrlDecode(pair[1]), -1));
                             } catch (System.Exception){}
                         }
                     }

@@ -28,7 +28,7 @@ namespace ODataProvider
                 string columnName = current.GetColumnName();
                 if (columnName.StartsWith("@"))
                 {
-                    columnName = TextHelper.a(columnName, 1);
+                    columnName = TextHelper.Substring(columnName, 1);
                 }
                 if (current.IsValueParameter())
                 {
@@ -39,7 +39,7 @@ namespace ODataProvider
                     if (parameter == null)
                     {
                         object[] args = new object[] { columnName };
-                        throw ErrorFactory2.e("CommandException", "Unable to bind the parameter: {0}.", args);
+                        throw ErrorFactory2.Create("CommandException", "Unable to bind the parameter: {0}.", args);
                     }
                     value = parameter.GetOriginalValue();
                 }

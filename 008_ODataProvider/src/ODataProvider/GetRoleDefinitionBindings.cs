@@ -35,9 +35,9 @@ internal class GetRoleDefinitionBindings : ConnectionCommandBase,IParseListener 
       if (StringHelper.GD(itemId)) {
         // Parameters are encoded with EncodePlusSigns before substitution, so a '+' in a list name
         // is not read as a space in the URL.
-        url = StringHelper.Uo("" + connector.GetApiUrl() + "/lists/getbytitle('{0}')/roleassignments/getbyprincipalid({1})/RoleDefinitionBindings",connector.EncodePlusSigns(new string[] { listName, principalId }));
+        url = StringHelper.Format("" + connector.GetApiUrl() + "/lists/getbytitle('{0}')/roleassignments/getbyprincipalid({1})/RoleDefinitionBindings",connector.EncodePlusSigns(new string[] { listName, principalId }));
       } else {
-        url = StringHelper.Uo("" + connector.GetApiUrl() + "/lists/getbytitle('{0}')/items('{1}')/roleassignments/getbyprincipalid({2})/RoleDefinitionBindings",connector.EncodePlusSigns(new string[] { listName, itemId, principalId }));
+        url = StringHelper.Format("" + connector.GetApiUrl() + "/lists/getbytitle('{0}')/items('{1}')/roleassignments/getbyprincipalid({2})/RoleDefinitionBindings",connector.EncodePlusSigns(new string[] { listName, itemId, principalId }));
       }
     }
     connector.ExecuteRequest(args,url,"GET",null);
@@ -51,7 +51,7 @@ internal class GetRoleDefinitionBindings : ConnectionCommandBase,IParseListener 
     string t;
     t = ""
 +"<mirorel:info desc='Lists the RoleDefinitions on specified item in the specified the list.'>"
-+DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias)
++DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias)
 +SharePointConnectionBuilder.FullInputsSchema
 +"<input "
 +"name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />"
@@ -85,7 +85,7 @@ internal class GetRoleDefinitionBindings : ConnectionCommandBase,IParseListener 
       value = entry.propertyValues.vS(i);
       // BasePermissions arrives as a nested entry whose High and Low parts are split into the two
       // permission outputs.
-      if (StringHelper.sN("BasePermissions",key)) {
+      if (StringHelper.EqualsIgnoreCase("BasePermissions",key)) {
         ParsedEntry mBase;
         mBase = (ParsedEntry)value;
         for (int j=0;j<mBase.propertyNames.F();j++) {
@@ -93,17 +93,17 @@ internal class GetRoleDefinitionBindings : ConnectionCommandBase,IParseListener 
           string bvalue;
           bkey = (string)mBase.propertyNames.vS(j);
           bvalue = (string)mBase.propertyValues.vS(j);
-          if (StringHelper.sN("High",bkey)) {
+          if (StringHelper.EqualsIgnoreCase("High",bkey)) {
             context.LD("PermissionHigh",bvalue);
-          } else if (StringHelper.sN("Low",bkey)) {
+          } else if (StringHelper.EqualsIgnoreCase("Low",bkey)) {
             context.LD("PermissionLow",bvalue);
           }
         }
-      } else if (StringHelper.sN("id",key)) {
+      } else if (StringHelper.EqualsIgnoreCase("id",key)) {
         context.LD("id",(string)value);
-      } else if (StringHelper.sN("name",key)) {
+      } else if (StringHelper.EqualsIgnoreCase("name",key)) {
         context.LD("name",(string)value);
-      } else if (StringHelper.sN("description",key)) {
+      } else if (StringHelper.EqualsIgnoreCase("description",key)) {
         context.LD("description",(string)value);
       }
     }

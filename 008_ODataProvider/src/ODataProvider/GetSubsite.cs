@@ -18,8 +18,8 @@ internal class GetSubsite : ConnectionCommandBase,IJsonBulkWriter {
 #pragma warning disable 0618
     SharePointConnectionBuilder.WriteOptionsGc(args, options);
 #pragma warning restore 0618
-    if (StringHelper.b()) {
-      StringHelper.UL(args,null);
+    if (StringHelper.IsGoogleAppEngine()) {
+      StringHelper.ApplyCertificateFilter(args,null);
       options.Gc("UsePlatformHTTPClient=true");
     }
     try {
@@ -35,7 +35,7 @@ internal class GetSubsite : ConnectionCommandBase,IJsonBulkWriter {
   } // Execute
   public string GetDescription() {
     string t = "<mirorel:info description='retrive subsite.' >"
-+DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias)
++DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias)
 +SharePointConnectionBuilder.FullInputsSchema
 +"<input "
 +"name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />"
@@ -57,7 +57,7 @@ internal class GetSubsite : ConnectionCommandBase,IJsonBulkWriter {
   }
   public void WriteBulkFlagged(byte[] data,string url,string name,string contentType,bool[] accept) {
     try {
-      accept[0]=CertificateFilter.F(this.context,data,accept[0]);
+      accept[0]=CertificateFilter.AcceptsCertificate(this.context,data,accept[0]);
     } catch (Exception) {
       accept[0]=false;
     }

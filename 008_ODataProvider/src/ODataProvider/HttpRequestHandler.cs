@@ -197,7 +197,7 @@ namespace ODataProvider {
       postData = data;
       if (!StringHelper.GD(data) && data.StartsWith("file://")) {
           try {
-            SetRequestBodyBytes(StringHelper.V(new FileSource(TextHelper.a(data, "file://".Length))));
+            SetRequestBodyBytes(StringHelper.V(new FileSource(TextHelper.Substring(data, "file://".Length))));
           }
           catch (Exception ex) {
               throw new ClientException(ex);
@@ -239,19 +239,19 @@ namespace ODataProvider {
     void ConfigureAuthentication(HttpRequest req)
     {
       if (!StringHelper.GD(req.O())) {
-        if (StringHelper.sN(req.O(), "basic")) {
+        if (StringHelper.EqualsIgnoreCase(req.O(), "basic")) {
           connection.I(0);
         }
-        else if (StringHelper.sN(req.O(), "digest")) {
+        else if (StringHelper.EqualsIgnoreCase(req.O(), "digest")) {
           connection.I(1);
         }
-        else if (StringHelper.sN(req.O(), "none")) {
+        else if (StringHelper.EqualsIgnoreCase(req.O(), "none")) {
           connection.I(3);
         }
-        else if (StringHelper.sN(req.O(), "ntlm")) {
+        else if (StringHelper.EqualsIgnoreCase(req.O(), "ntlm")) {
           connection.I(4);
         }
-        else if (StringHelper.sN(req.O(), "negotiate")) {
+        else if (StringHelper.EqualsIgnoreCase(req.O(), "negotiate")) {
           connection.I(5);
 
           if (!StringHelper.GD(req.Mx())) connection.xn("KerberosKDC=" + req.Mx());
@@ -276,7 +276,7 @@ namespace ODataProvider {
             connectionId = req.i();
             connection.xn("LogLevel=" + ToClientLogLevel(req.pe()));
             if (redactedNotice == null)
-              redactedNotice = StringHelper.WE("Request may contain sensitive data and has been redacted.");
+              redactedNotice = StringHelper.ToUtf8Bytes("Request may contain sensitive data and has been redacted.");
 
             hideRequestData = req.MD();
             hideResponseData = req.MS();
@@ -296,11 +296,11 @@ namespace ODataProvider {
 
                 var requestPrefix = new CamlStringBuilder();
                 requestPrefix.vQ(prefix).vQ("[Request: ").vQ(requestId).vQ("] ");
-                requestLog.Content = StringHelper.WE(requestPrefix.ToString());
+                requestLog.Content = StringHelper.ToUtf8Bytes(requestPrefix.ToString());
 
                 var responsePrefix = new CamlStringBuilder();
                 responsePrefix.vQ(prefix).vQ("[Response: ").vQ(requestId).vQ("] ");
-                responseLog.Content = StringHelper.WE(responsePrefix.ToString());
+                responseLog.Content = StringHelper.ToUtf8Bytes(responsePrefix.ToString());
             }
         }
     }
@@ -354,22 +354,22 @@ namespace ODataProvider {
 
         if (!StringHelper.GD(req.ee()))
         {
-          if (StringHelper.sN(req.ee(), "basic")) {
+          if (StringHelper.EqualsIgnoreCase(req.ee(), "basic")) {
             connection.xx(0);
           }
-          else if (StringHelper.sN(req.ee(), "digest")) {
+          else if (StringHelper.EqualsIgnoreCase(req.ee(), "digest")) {
             connection.xx(1);
           }
-          else if (StringHelper.sN(req.ee(), "proprietary")) {
+          else if (StringHelper.EqualsIgnoreCase(req.ee(), "proprietary")) {
             connection.xx(2);
           }
-          else if (StringHelper.sN(req.ee(), "none")) {
+          else if (StringHelper.EqualsIgnoreCase(req.ee(), "none")) {
             connection.xx(3);
           }
-          else if (StringHelper.sN(req.ee(), "ntlm")) {
+          else if (StringHelper.EqualsIgnoreCase(req.ee(), "ntlm")) {
             connection.xx(4);
           }
-          else if (StringHelper.sN(req.ee(), "negotiate")) {
+          else if (StringHelper.EqualsIgnoreCase(req.ee(), "negotiate")) {
             connection.xx(5);
           }
         }
@@ -378,16 +378,16 @@ namespace ODataProvider {
         if (!StringHelper.GD(req.eO())) connection.xE(req.eO());
 
         if (!StringHelper.GD(req.ep())) connection.xn("ProxyAuthorization=" + req.ep());
-        if (StringHelper.sN(req.ew(), "auto")) {
+        if (StringHelper.EqualsIgnoreCase(req.ew(), "auto")) {
           connection.xL(0);
         }
-        else if (StringHelper.sN(req.ew(), "always")) {
+        else if (StringHelper.EqualsIgnoreCase(req.ew(), "always")) {
           connection.xL(1);
         }
-        else if (StringHelper.sN(req.ew(), "never")) {
+        else if (StringHelper.EqualsIgnoreCase(req.ew(), "never")) {
           connection.xL(2);
         }
-        else if (StringHelper.sN(req.ew(), "tunnel")) {
+        else if (StringHelper.EqualsIgnoreCase(req.ew(), "tunnel")) {
           connection.xL(3);
         }
 
@@ -410,16 +410,16 @@ namespace ODataProvider {
                 connection.n(req.Mw());
                 connection.J(req.MG());
             }
-            if (StringHelper.sN( req.MA(), "none")) {
+            if (StringHelper.EqualsIgnoreCase( req.MA(), "none")) {
               connection.D(0);
             }
-            else if (StringHelper.sN( req.MA(), "tunnel")) {
+            else if (StringHelper.EqualsIgnoreCase( req.MA(), "tunnel")) {
               connection.D(1);
             }
-            else if (StringHelper.sN( req.MA(), "socks4")) {
+            else if (StringHelper.EqualsIgnoreCase( req.MA(), "socks4")) {
               connection.D(2);
             }
-            else if (StringHelper.sN( req.MA(), "socks5")) {
+            else if (StringHelper.EqualsIgnoreCase( req.MA(), "socks5")) {
               connection.D(3);
             }
         }
@@ -468,7 +468,7 @@ namespace ODataProvider {
                     loaded = true;
                 } catch (Exception ex) {
                     if (!StringHelper.GD(request.MY())) {
-                      Logger.V(request.MY()).a(4, "SSLServerCert File: " + StringHelper.WL(ex));
+                      Logger.V(request.MY()).a(4, "SSLServerCert File: " + StringHelper.GetMessage(ex));
                     }
                 }
             }
@@ -478,7 +478,7 @@ namespace ODataProvider {
                   connection.E(9, StringHelper.F(req.ec(), false), "", "*");
               } catch (Exception ex) {
                   if (!StringHelper.GD(request.MY())) {
-                    Logger.V(request.MY()).a(4, "SSLServerCert Encoded: " + StringHelper.WL(ex));
+                    Logger.V(request.MY()).a(4, "SSLServerCert Encoded: " + StringHelper.GetMessage(ex));
                   }
               }
             }
@@ -488,7 +488,7 @@ namespace ODataProvider {
             }
             catch (Exception ex) {
                 if (!StringHelper.GD(request.MY())) {
-                    Logger.V(request.MY()).a(4, "SSLServerCACert: " + StringHelper.WL(ex));
+                    Logger.V(request.MY()).a(4, "SSLServerCACert: " + StringHelper.GetMessage(ex));
                 }
             }
         }
@@ -580,7 +580,7 @@ namespace ODataProvider {
             }
 
         } catch (Exception ex) {
-            throw new ClientException(StringHelper.WL(ex));
+            throw new ClientException(StringHelper.GetMessage(ex));
         }
     }
 
@@ -604,13 +604,13 @@ namespace ODataProvider {
     void Execute(String method) {
         try
             {
-                long start = ArrayHelper.O();
+                long start = ArrayHelper.CurrentTimeMillis();
                 // This flag must be cleared on every call; otherwise a refusal from an earlier
                 // call would also discard the next healthy connection.
                 discardConnection = false; // reset indicator that we want to close the connection when returning to pool
                 SendRequest(method);
 
-                long end = ArrayHelper.O();
+                long end = ArrayHelper.CurrentTimeMillis();
 
                 /*
                     * Log info at level 2: connection, request, and timing
@@ -642,7 +642,7 @@ namespace ODataProvider {
 
             // Uploads are replayed as POST with the multipart body built in advance, so request
             // validation compares the same bytes a live upload would send.
-            if (TextHelper.e(method, "upload")) {
+            if (TextHelper.EqualsIgnoreCase(method, "upload")) {
               method = "POST";
               SetRequestBodyBytes(BuildUploadBody());
             }
@@ -722,7 +722,7 @@ namespace ODataProvider {
 
             // The trailing CRLF of the last header is cut off so the connection does not receive
             // an empty final line.
-            connection.R(TextHelper.a(headerText, 0, headerText.Length - 2));
+            connection.R(TextHelper.Substring(headerText, 0, headerText.Length - 2));
         } else {
           connection.R("");
         }
@@ -737,23 +737,23 @@ namespace ODataProvider {
 
         // For PATCH, PUT and DELETE with no body, the form fields become the body. Without a
         // content type these default to URL encoding.
-        if (StringHelper.sN(method, "patch") || StringHelper.sN(method, "put") || StringHelper.sN(method, "delete")) {
+        if (StringHelper.EqualsIgnoreCase(method, "patch") || StringHelper.EqualsIgnoreCase(method, "put") || StringHelper.EqualsIgnoreCase(method, "delete")) {
             connection.t(method.ToUpper());
-            string bodyType = StringHelper.sB(request.T(), "URL");
+            string bodyType = StringHelper.IfEmpty(request.T(), "URL");
 
             if (body == null || body.Length == 0) {
                 body = BuildPostBody(bodyType);
             }
             connection.xw(body);
-        } else if (StringHelper.sN(method, "get")) {
+        } else if (StringHelper.EqualsIgnoreCase(method, "get")) {
             if (!StringHelper.GD(request.ML())) connection.o(request.ML());
             connection.t("GET");
             connection.xw(body);
-        } else if (TextHelper.e(method, "post")) {
-            string bodyType = StringHelper.sB(request.T(), "URL");
+        } else if (TextHelper.EqualsIgnoreCase(method, "post")) {
+            string bodyType = StringHelper.IfEmpty(request.T(), "URL");
             // The "querystring" body type sends the form fields in the URL with GET instead of
             // POSTing them.
-            if (TextHelper.e(bodyType, "querystring")) {
+            if (TextHelper.EqualsIgnoreCase(bodyType, "querystring")) {
                 connection.xD(request.eY() + "?" + EncodeFormFields(formFields));
                 connection.t("GET");
             } else {
@@ -763,7 +763,7 @@ namespace ODataProvider {
                 connection.t("POST");
                 connection.xw(body);
             }
-        } else if (TextHelper.e(method, "upload")) {
+        } else if (TextHelper.EqualsIgnoreCase(method, "upload")) {
             body = BuildUploadBody();
             connection.t("POST");
             connection.xw(body);
@@ -771,16 +771,16 @@ namespace ODataProvider {
 
                        // make the request
                        try {
-                          if (TextHelper.e(method, "get")) {
+                          if (TextHelper.EqualsIgnoreCase(method, "get")) {
                              connection.xt(connection.f());
                           }
-                          else if (TextHelper.e(method, "head")) {
+                          else if (TextHelper.EqualsIgnoreCase(method, "head")) {
                              connection.xk(connection.f());
                           }
-                          else if (TextHelper.e(method, "put")) {
+                          else if (TextHelper.EqualsIgnoreCase(method, "put")) {
                              connection.xo(connection.f());
                           }
-                          else if (TextHelper.e(method, "delete")) {
+                          else if (TextHelper.EqualsIgnoreCase(method, "delete")) {
                             // If no body and no postdata then we go the GET route so we can properly retrieve the response.
                              if (body == null || body.Length == 0) {
                                connection.xf(connection.f());
@@ -804,9 +804,9 @@ namespace ODataProvider {
                              string url = RedactUrl(connection.f());
 
                              if (!StringHelper.GD(connectionId)) {
-                                 Logger.V(request.MY()).a(2, "[Connection: {0}]\t[Request: {1}] {2} {3}. Error: {4}", connectionId, requestId, connection.I().ToUpper(), url, StringHelper.WL(ex));
+                                 Logger.V(request.MY()).a(2, "[Connection: {0}]\t[Request: {1}] {2} {3}. Error: {4}", connectionId, requestId, connection.I().ToUpper(), url, StringHelper.GetMessage(ex));
                              } else {
-                                 Logger.V(request.MY()).a(2, "[Request: {0}] {1} {2}. Error: {3}", requestId, connection.I().ToUpper(), url, StringHelper.WL(ex));
+                                 Logger.V(request.MY()).a(2, "[Request: {0}] {1} {2}. Error: {3}", requestId, connection.I().ToUpper(), url, StringHelper.GetMessage(ex));
                              }
                          }
 
@@ -887,7 +887,7 @@ namespace ODataProvider {
             }
         }
 
-        string[] lines = StringHelper.b(content, false, lineBreak, false);
+        string[] lines = StringHelper.Split(content, false, lineBreak, false);
         try {
           if (lineBreak.Length > 0) {
               int lineIndex = 0, jumps = 0;
@@ -904,8 +904,8 @@ namespace ODataProvider {
                       // A literal '|' inside a field value is stored as %7C, because '|' separates
                       // fields. " =" is folded to "=" so "Key =value" still matches the prefix
                       // tests.
-                      fields[i] = StringHelper.jk(fields[i], "%7C", "|");
-                      fields[i] = StringHelper.jk(fields[i] , " =", "=");
+                      fields[i] = StringHelper.Replace(fields[i], "%7C", "|");
+                      fields[i] = StringHelper.Replace(fields[i] , " =", "=");
                   }
 
                   // Replay walks the NextData chain from the top of the file: with nextDataIndex=2
@@ -916,7 +916,7 @@ namespace ODataProvider {
                       foreach (String field in fields) {
                           if (field.ToLower().StartsWith("nextdata=")) {
                               // Set lines to the new location
-                              lineIndex = StringHelper.GR(TextHelper.a(field, 9)) - 1;
+                              lineIndex = StringHelper.ToInt(TextHelper.Substring(field, 9)) - 1;
                               jumps++;
                               break;
                           }
@@ -945,9 +945,9 @@ namespace ODataProvider {
                       if (fields[i].IndexOf(",") > 0) {
                           if (fields[i].IndexOf(",") < fields[i].Length)
                           {
-                              requestHeadersStart = StringHelper.GR(
+                              requestHeadersStart = StringHelper.ToInt(
                                   fields[i].Substring(0, (fields[i].IndexOf(","))).Trim());
-                              requestHeadersEnd = StringHelper.GR(
+                              requestHeadersEnd = StringHelper.ToInt(
                                   fields[i].Substring(fields[i].IndexOf(",") + 1).Trim());
                           }
                       }
@@ -958,9 +958,9 @@ namespace ODataProvider {
                       if (fields[i].IndexOf(",") > 0) {
                           if (fields[i].IndexOf(",") < fields[i].Length)
                           {
-                              requestLinesStart = StringHelper.GR(
+                              requestLinesStart = StringHelper.ToInt(
                                   fields[i].Substring(0, (fields[i].IndexOf(","))).Trim());
-                              requestLinesEnd = StringHelper.GR(
+                              requestLinesEnd = StringHelper.ToInt(
                                   fields[i].Substring(fields[i].IndexOf(",") + 1).Trim());
                           }
                       }
@@ -971,9 +971,9 @@ namespace ODataProvider {
                       if (fields[i].IndexOf(",") > 0) {
                           if (fields[i].IndexOf(",") < fields[i].Length)
                           {
-                              responseLinesStart = StringHelper.GR(
+                              responseLinesStart = StringHelper.ToInt(
                                   fields[i].Substring(0, (fields[i].IndexOf(","))).Trim());
-                              responseLinesEnd = StringHelper.GR(
+                              responseLinesEnd = StringHelper.ToInt(
                                   fields[i].Substring(fields[i].IndexOf(",") + 1).Trim());
                           }
                       }
@@ -984,9 +984,9 @@ namespace ODataProvider {
                       if (fields[i].IndexOf(",") > 0) {
                           if (fields[i].IndexOf(",") < fields[i].Length)
                           {
-                              responseHeadersStart = StringHelper.GR(fields[i].Substring(0, (fields[i].IndexOf(",")))
+                              responseHeadersStart = StringHelper.ToInt(fields[i].Substring(0, (fields[i].IndexOf(",")))
                                   .Trim());
-                              responseHeadersEnd = StringHelper.GR(
+                              responseHeadersEnd = StringHelper.ToInt(
                                   fields[i].Substring(fields[i].IndexOf(",") + 1).Trim());
                           }
                       }
@@ -1037,36 +1037,36 @@ namespace ODataProvider {
               // entries are removed first.
               if ((expectedUrl.IndexOf('?') > 0) && (expectedUrl.Length > expectedUrl.IndexOf('?')))
               {
-                  string query = TextHelper.a( expectedUrl, (expectedUrl.IndexOf('?') + 1));
+                  string query = TextHelper.Substring( expectedUrl, (expectedUrl.IndexOf('?') + 1));
                   expectedParams = StringHelper.Wf(StringHelper.sZ(query, "&"));
                   for (int i = 0; i < expectedParams.r(); i++) {
                      if (!StringHelper.GD(expectedParams.K(i))) {
                        // We need to UrlDecode the values for proper comparison.
-                       expectedParams.i(StringHelper.GN((string)expectedParams[i]), i);
+                       expectedParams.i(StringHelper.UrlDecode((string)expectedParams[i]), i);
                      }
                      else {
                        expectedParams.q(i);
                      }
                   }
-                  expectedBase = TextHelper.a( expectedUrl, 0, expectedUrl.IndexOf('?'));
+                  expectedBase = TextHelper.Substring( expectedUrl, 0, expectedUrl.IndexOf('?'));
               }
 
               if ((submittedBase.IndexOf('?') > 0) && (submittedBase.Length > submittedBase.IndexOf('?')))
               {
-                  string query = TextHelper.a( submittedBase, (submittedBase.IndexOf('?') + 1));
+                  string query = TextHelper.Substring( submittedBase, (submittedBase.IndexOf('?') + 1));
                   submittedParams = StringHelper.Wf(StringHelper.sZ(query, "&"));
                   for (int i = 0; i < submittedParams.r(); i++) {
                      if (!StringHelper.GD(submittedParams.K(i))) {
                        // We need to UrlDecode the values for proper comparison.
-                       submittedParams.i(StringHelper.GN((string)submittedParams[i]), i);
+                       submittedParams.i(StringHelper.UrlDecode((string)submittedParams[i]), i);
                      }
                      else {
                        submittedParams.q(i);
                      }
                   }
-                  submittedBase = TextHelper.a( submittedBase, 0, submittedBase.IndexOf('?'));
+                  submittedBase = TextHelper.Substring( submittedBase, 0, submittedBase.IndexOf('?'));
               }
-              if (!StringHelper.GN(submittedBase).Equals(StringHelper.GN(expectedBase ))) {
+              if (!StringHelper.UrlDecode(submittedBase).Equals(StringHelper.UrlDecode(expectedBase ))) {
                   throw new ClientException("The submitted url does not match the expected url.\r\nSubmitted " +
                                      request.eY() + ".\r\nExpected " + expectedUrl + ".\r\nLines: " +
                                      requestLinesStart + "-" + responseLinesStart
@@ -1099,7 +1099,7 @@ namespace ODataProvider {
           }
 
           if (!StringHelper.GD(expectedMethod)) {
-              if (!TextHelper.e(expectedMethod, method)) {
+              if (!TextHelper.EqualsIgnoreCase(expectedMethod, method)) {
                   throw new ClientException("The submitted method does not match the expected method. " +
                              "Submitted " + method + ". Expected " + expectedMethod + ".\r\nLines: " +
                              requestLinesStart + "-" + responseLinesStart
@@ -1128,8 +1128,8 @@ namespace ODataProvider {
                           }
                       }
                       else {
-                          string name = TextHelper.a(line, 0, line.IndexOf(":"));
-                          string value = TextHelper.a(line, (line.IndexOf(":") + 1)).Trim();
+                          string name = TextHelper.Substring(line, 0, line.IndexOf(":"));
+                          string value = TextHelper.Substring(line, (line.IndexOf(":") + 1)).Trim();
                           if (sentHeaders.ContainsKey(name)) {
                              if (!sentHeaders.e(name).Equals(value)) {
                                  throw new ClientException("The request header (" + name +
@@ -1167,7 +1167,7 @@ namespace ODataProvider {
               // A non-numeric StatusCode falls back to 200. Setting the status before the response
               // headers are injected mirrors the live order of status, then headers, then
               // ProcessStage(1).
-              statusCode = StringHelper.ss(expectedStatus, 200);
+              statusCode = StringHelper.ToInt(expectedStatus, 200);
               HandleResponseStatus("1.1", statusCode, "");
           }
           // handle ResponseHeaders
@@ -1176,12 +1176,12 @@ namespace ODataProvider {
                   for (int i = responseHeadersStart - 1; i < responseHeadersEnd; i++) {
                       string line = lines[i];
                       try {
-                          string name = TextHelper.a(line, 0, line.IndexOf(": "));
-                          string value = TextHelper.a( line, line.IndexOf(": ") + 2);
-                          if (StringHelper.sN(name, "Set-Cookie")) {
+                          string name = TextHelper.Substring(line, 0, line.IndexOf(": "));
+                          string value = TextHelper.Substring( line, line.IndexOf(": ") + 2);
+                          if (StringHelper.EqualsIgnoreCase(name, "Set-Cookie")) {
                               int eq = value.IndexOf("=");
-                              string cookieName = TextHelper.a(value, 0, eq);
-                              connection.x(cookieName, TextHelper.a(value, eq + 1), null, null, null, false);
+                              string cookieName = TextHelper.Substring(value, 0, eq);
+                              connection.x(cookieName, TextHelper.Substring(value, eq + 1), null, null, null, false);
                           }
                           connection.E(name.ToLower(), value);
                       } catch (Exception) {
@@ -1227,8 +1227,8 @@ namespace ODataProvider {
                  postData = StringHelper.Wq(postBytes);
               }
               if (validateType.ToLower().Equals("url")) {
-                  expected = StringHelper.GN(expected.Trim());
-                  postData = StringHelper.GN(postData.Trim());
+                  expected = StringHelper.UrlDecode(expected.Trim());
+                  postData = StringHelper.UrlDecode(postData.Trim());
                   // URL validation is decoded text comparison, so validateType is switched and the
                   // text branch below does the check.
                   validateType = "text"; // treat it as a text comparison for the rest of this function
@@ -1298,7 +1298,7 @@ namespace ODataProvider {
                     // Submitted data was encoded and PostData is unencoded.
                     // We want to encode that data, and compare it to what was submitted and encoded.
                     if (postBytes != null) {
-                      submitted = StringHelper.bh(postBytes);
+                      submitted = StringHelper.ToBase64(postBytes);
                     }
                     else {
                       submitted = StringHelper.bu(postData.Trim());
@@ -1321,7 +1321,7 @@ namespace ODataProvider {
                   // expected text is trimmed unless line-break detection is disabled. Trailing
                   // whitespace in binary bodies can therefore cause a mismatch.
                   var matches = caseSensitive && expectedText.Equals(submitted) ||
-                           !caseSensitive && StringHelper.sN(expectedText, submitted);
+                           !caseSensitive && StringHelper.EqualsIgnoreCase(expectedText, submitted);
 
                   if (!matches) {
                     throw new ClientException("The submitted request text does not match the expected request text." +
@@ -1343,7 +1343,7 @@ namespace ODataProvider {
             responseBytes = StringHelper.bC(responseString);
           }
           else {
-            responseBytes = StringHelper.WE(responseString);
+            responseBytes = StringHelper.ToUtf8Bytes(responseString);
           }
           int start = 0;
           int offset = 0;
@@ -1443,11 +1443,11 @@ namespace ODataProvider {
             // With IgnoreOrder, a child whose name differs at the same index is matched to the
             // first submitted sibling with that name. Repeated names therefore all match the same
             // first sibling.
-            if (ignoreOrder && !StringHelper.sN(submitted.GetStringH() ,expected.GetStringH())) {
+            if (ignoreOrder && !StringHelper.EqualsIgnoreCase(submitted.GetStringH() ,expected.GetStringH())) {
                 bool found = false;
                 for (int k = 0; k < childCount; k++) {
                     submitted.SetStringValue(submittedPath + "/[" + (k + 1) + "]");
-                    if (StringHelper.sN(submitted.GetStringH(),expected.GetStringH())) {
+                    if (StringHelper.EqualsIgnoreCase(submitted.GetStringH(),expected.GetStringH())) {
                         found = true;
                         break;
                     }
@@ -1494,14 +1494,14 @@ namespace ODataProvider {
             if (ignoreOrder && !(ByteEncoding.Qt(submitted.G(), expected.G()) &&
                        (!submitted.G().Equals("") ||
                         !expected.G().Equals("") ||
-                        StringHelper.sN(submitted.x(), expected.x()))
+                        StringHelper.EqualsIgnoreCase(submitted.x(), expected.x()))
                       )
                ) {
                 submitted.Y(path);//go back up a level.
                 for (int k = 0; k < submitted.f(); k++) {
                     submitted.Y(path + "/[" + (k + 1) + "]");
                     if (ByteEncoding.Qt(submitted.G(), expected.G())) {
-                        if (StringHelper.sN(submitted.x(), expected.x())) {
+                        if (StringHelper.EqualsIgnoreCase(submitted.x(), expected.x())) {
                           break;
                         }
 
@@ -1537,7 +1537,7 @@ namespace ODataProvider {
             // Byte values are base64 encoded and marked with a transfer-encoding header. Strings
             // are written as they are.
             if (value is byte[]) {
-                body.vQ(StringHelper.bh((byte[])value));
+                body.vQ(StringHelper.ToBase64((byte[])value));
             } else {
                 body.vQ((string)value);
             }
@@ -1554,7 +1554,7 @@ namespace ODataProvider {
      */
     byte[] BuildPostBody(string bodyType) {
         byte[] body = null;
-        if (StringHelper.sN(bodyType, "multipartformdata")) {
+        if (StringHelper.EqualsIgnoreCase(bodyType, "multipartformdata")) {
             body = new byte[0];
             // Layout: boundary, then for each field "\r\n", headers, value, "\r\n" and boundary
             // again, then a closing "--". The header text below must keep the same boundary as the
@@ -1654,7 +1654,7 @@ namespace ODataProvider {
     void AppendLog(ResponseLogBuffer log, byte[] data, int offset, int length) {
         int free = log.Buffer.Length - log.ByteCount;
         if (free >= length) {
-            ArrayHelper.t(data, offset, log.Buffer, log.ByteCount, length);
+            ArrayHelper.Copy(data, offset, log.Buffer, log.ByteCount, length);
             log.ByteCount += length;
         } else {
             if (log.ByteCount > 0) {
@@ -1664,7 +1664,7 @@ namespace ODataProvider {
             log.ByteCount = 0;
             log.Buffer = new byte[log.Buffer.Length];
             if (length < log.Buffer.Length) {
-                ArrayHelper.t(data, offset, log.Buffer, 0, length);
+                ArrayHelper.Copy(data, offset, log.Buffer, 0, length);
                 log.ByteCount += length;
             } else {
                 log.WriteBytes(request.pe(), request.MY(), data, offset, length);
@@ -1774,15 +1774,15 @@ namespace ODataProvider {
                 string sentHeaders = connection.xn("SentHeaders");
                 string receivedHeaders = connection.x();
                 if (!request.Mz().afz.Equals("\r\n")) {
-                    sentHeaders = StringHelper.jk(sentHeaders, "\r\n", request.Mz().afz);
-                    receivedHeaders = StringHelper.jk(receivedHeaders, "\r\n", request.Mz().afz);
+                    sentHeaders = StringHelper.Replace(sentHeaders, "\r\n", request.Mz().afz);
+                    receivedHeaders = StringHelper.Replace(receivedHeaders, "\r\n", request.Mz().afz);
                 }
 
                 request.Mz().G = sentHeaders.Trim();
                 request.Mz().b = receivedHeaders.Trim();
               try {
                 if (request.Mz().a) {
-                   request.Mz().o = StringHelper.bh(connection.R());
+                   request.Mz().o = StringHelper.ToBase64(connection.R());
                 }
                 else {
                   request.Mz().o = StringHelper.UP(connection.R(), charset);
@@ -1861,7 +1861,7 @@ namespace ODataProvider {
                  if (redactLogs) {
                    string redacted = Redact(StringHelper.jP(data, offset, length), true);
                    try {
-                     AppendLog(requestLog, StringHelper.WE(redacted));
+                     AppendLog(requestLog, StringHelper.ToUtf8Bytes(redacted));
                    }
                    catch (CompileException ex) {
                      AppendLog(requestLog, FormatError(ex));
@@ -1993,7 +1993,7 @@ namespace ODataProvider {
             string responseBody = "";
             if (request.Mz().u) {
               try {
-                responseBody = StringHelper.bh(request.Mz().c.h());
+                responseBody = StringHelper.ToBase64(request.Mz().c.h());
               }
               catch (CompileException) {
               }
@@ -2012,8 +2012,8 @@ namespace ODataProvider {
                 start += 2;
                 // Line endings are normalised to CRLF before counting, so that ResponseLines
                 // matches the lines written.
-                responseBody = StringHelper.jk(responseBody, "\r\n", "\n");
-                responseBody = StringHelper.jk(responseBody, "\n", "\r\n");
+                responseBody = StringHelper.Replace(responseBody, "\r\n", "\n");
+                responseBody = StringHelper.Replace(responseBody, "\n", "\r\n");
                 count = StringHelper.sZ(responseBody, request.Mz().afz).Length;
                 if (entry.X() > 0) {
                     entry.vQ( " | ");
@@ -2051,7 +2051,7 @@ namespace ODataProvider {
                 entry.vQ( " | ");
             }
             entry.vQ("ValidateURL=").vQ(
-                StringHelper.jk(connection.f(), "|", "%7C"));
+                StringHelper.Replace(connection.f(), "|", "%7C"));
         }
         if (entry.X() > 0) {
             entry.vQ( " | ");
@@ -2082,13 +2082,13 @@ namespace ODataProvider {
     byte[] FormatError(CompileException error) {
         string message;
         if (!StringHelper.GD(connectionId)) {
-            message = StringHelper.Uo("[Connection: {0}] [Request: {1}] Exception: {2}", connectionId, requestId, StringHelper.WL(error));
+            message = StringHelper.Format("[Connection: {0}] [Request: {1}] Exception: {2}", connectionId, requestId, StringHelper.GetMessage(error));
         } else {
-            message = StringHelper.Uo("[Request: {0}] Exception: {1}", requestId, StringHelper.WL(error));
+            message = StringHelper.Format("[Request: {0}] Exception: {1}", requestId, StringHelper.GetMessage(error));
         }
         byte[] bytes = new byte[0];
         try {
-            bytes = StringHelper.WE(message);
+            bytes = StringHelper.ToUtf8Bytes(message);
         } catch (CompileException) {
         }
         byte[] result = bytes;
@@ -2105,7 +2105,7 @@ namespace ODataProvider {
         }
 
         if (StringHelper.GD(message)) {
-            message = StringHelper.WL(error);
+            message = StringHelper.GetMessage(error);
         }
 
         // For this mode, connection-level failures, timeouts, resets and 504 become FilterRule,
@@ -2148,11 +2148,11 @@ namespace ODataProvider {
                     refused.K() == 32000
                 ) {
                     string text = message;
-                    if (StringHelper.GD(text) && !StringHelper.sN(statusText,"OK")) {
+                    if (StringHelper.GD(text) && !StringHelper.EqualsIgnoreCase(statusText,"OK")) {
                         text = statusText;
                     }
                     if (StringHelper.GD(text)) {
-                        text = StringHelper.WL(error);
+                        text = StringHelper.GetMessage(error);
                     }
                     throw new FilterRule("" + statusCode, text);
                 }
@@ -2227,7 +2227,7 @@ namespace ODataProvider {
             try {
                 // Byte values are base64 encoded, and string values are URL-encoded. If encoding
                 // throws, the value is left empty, but "name=" is still written.
-                text.vQ(value is byte[] ? StringHelper.bh((byte[])value) : StringHelper.GI((string)value));
+                text.vQ(value is byte[] ? StringHelper.ToBase64((byte[])value) : StringHelper.UrlEncode((string)value));
             } catch (ClientException) {}
         }
         string result = text.ToString();
@@ -2311,9 +2311,9 @@ namespace ODataProvider {
     }
 
     static bool IsCompressed(string encoding) {
-        if (StringHelper.sN(encoding, "gzip") ||
-            StringHelper.sN(encoding, "compress") ||
-            StringHelper.sN(encoding, "deflate")) {
+        if (StringHelper.EqualsIgnoreCase(encoding, "gzip") ||
+            StringHelper.EqualsIgnoreCase(encoding, "compress") ||
+            StringHelper.EqualsIgnoreCase(encoding, "deflate")) {
             return true;
         } else {
             return false;
@@ -2370,7 +2370,7 @@ namespace ODataProvider {
       }
       // The status from an error event is kept only when this helper returns false, so it does not
       // always overwrite the HTTP status.
-      if (!StringHelper.b()) {
+      if (!StringHelper.IsGoogleAppEngine()) {
         statusCode = code;
         statusText = text;
       }
@@ -2387,7 +2387,7 @@ namespace ODataProvider {
       }
       // Set-Cookie is handled by the cookie event, not stored as a header. Repeated headers are
       // joined with commas under a lower-cased key, so lookups must use lower case.
-      if (!StringHelper.sN(name, "Set-Cookie")) {
+      if (!StringHelper.EqualsIgnoreCase(name, "Set-Cookie")) {
         if (responseHeaders.ContainsKey(name.ToLower())) {
           value = responseHeaders.r(name.ToLower()) + "," + value;
         }
@@ -2525,7 +2525,7 @@ namespace ODataProvider {
       // filter leave the previous decision unchanged.
       if (!accept[0]) {
         try {
-          accept[0] = CertificateFilter.J(request.ec(), request.MY(), data, accept[0]);
+          accept[0] = CertificateFilter.AcceptsCertificate(request.ec(), request.MY(), data, accept[0]);
         } catch (Exception) {
         }
       }
@@ -2544,7 +2544,7 @@ namespace ODataProvider {
 
     void HandleAuthentication(int level, string message, string kind) {
       if (!StringHelper.GD(request.MY())) {
-        if (kind != null && TextHelper.e(kind, "Kerberos")) {
+        if (kind != null && TextHelper.EqualsIgnoreCase(kind, "Kerberos")) {
           if (!StringHelper.GD(connectionId)) {
             Logger.V(request.MY()).a(ToLoggerLogLevel(level), "[Connection: {0}]\t{1}", connectionId, message);
           } else {
@@ -2641,7 +2641,7 @@ namespace ODataProvider {
         public void Flush(int level, string logFile) {
             CamlStringBuilder text = new CamlStringBuilder();
             text.vQ(StringHelper.Wq(Content));
-            if (StringHelper.sN(ContentEncoding, "BinaryHex")) {
+            if (StringHelper.EqualsIgnoreCase(ContentEncoding, "BinaryHex")) {
                 text.vQ(FormatHex(Buffer, 0, ByteCount));
             } else {
                 text.vQ(StringHelper.jP(Buffer, 0, ByteCount));
@@ -2653,7 +2653,7 @@ namespace ODataProvider {
         public void WriteBytes(int level, string logFile, byte[] data, int offset, int length) {
             CamlStringBuilder text = new CamlStringBuilder();
             text.vQ(StringHelper.Wq(Content));
-            if (StringHelper.sN(ContentEncoding, "BinaryHex")) {
+            if (StringHelper.EqualsIgnoreCase(ContentEncoding, "BinaryHex")) {
                 text.vQ(FormatHex(data, offset, length));
             } else {
                 text.vQ(StringHelper.jP(data, offset, length));

@@ -34,11 +34,11 @@ namespace ODataProvider {
             string tableName = table.GetTableName();
             // A "batch_tablehref" value in the request data is used in preference to the table's
             // own href as the POST target.
-            string tableHref = StringHelper.sB(this.RequestData.Dk("batch_tablehref"), table.GetExtraInfo("other:TableHref"));
-            string host = TextHelper.a(tableHref, tableHref.IndexOf("://") + 3);
+            string tableHref = StringHelper.IfEmpty(this.RequestData.Dk("batch_tablehref"), table.GetExtraInfo("other:TableHref"));
+            string host = TextHelper.Substring(tableHref, tableHref.IndexOf("://") + 3);
             flag = host.IndexOf("/") > -1;
             if (flag) {
-                host = TextHelper.a(host, 0, host.IndexOf("/"));
+                host = TextHelper.Substring(host, 0, host.IndexOf("/"));
             }
             double version = this.GetODataVersionNumber();
             string contentType = this.GetContentType(table);
@@ -51,7 +51,7 @@ namespace ODataProvider {
             try {
                 rows = StringHelper.GD(sourceTable) ? null : connectionInfo.i(sourceTable);
             } catch (Exception ex) {
-                throw new ClientException(ErrorFormatter.X(ex));
+                throw new ClientException(ErrorFormatter.GetMessage(ex));
             }
 
             flag = rows.Length > 0;
@@ -85,9 +85,9 @@ namespace ODataProvider {
                         payload = "<?xml version=\"1.0\" encoding=\"utf-8\" standalone=\"yes\"?>\r\n" + payload;
                     }
 
-                    // The length is taken from the value returned by StringHelper.WE, not from the
+                    // The length is taken from the value returned by StringHelper.ToUtf8Bytes, not from the
                     // string's character count.
-                    body.vQ("Content-Length: " + StringHelper.WE(payload).Length + "\r\n");
+                    body.vQ("Content-Length: " + StringHelper.ToUtf8Bytes(payload).Length + "\r\n");
                     body.vQ("\r\n" + payload + "\r\n\r\n");
                     index++;
                 }
@@ -129,7 +129,7 @@ namespace ODataProvider {
             } catch (Exception ex) {
                 // Here a failure to recreate LastResultInfo raises a CompileException, where the
                 // delete path raises a ClientException.
-                throw new CompileException("", ErrorFormatter.X(ex));
+                throw new CompileException("", ErrorFormatter.GetMessage(ex));
             }
 
             int resultIndex = 0;
@@ -153,7 +153,7 @@ namespace ODataProvider {
                 try {
                     connectionInfo.b("LastResultInfo", resultRow);
                 } catch (Exception ex) {
-                    throw new CompileException("", ErrorFormatter.X(ex));
+                    throw new CompileException("", ErrorFormatter.GetMessage(ex));
                 }
 
                 resultIndex++;
@@ -162,7 +162,7 @@ namespace ODataProvider {
             try {
                 connectionInfo.d(sourceTable);
             } catch (Exception ex) {
-                throw new CompileException("", ErrorFormatter.X(ex));
+                throw new CompileException("", ErrorFormatter.GetMessage(ex));
             }
         }
         public string GetServiceInfo() {

@@ -19,9 +19,9 @@ namespace ODataProvider
             writer = new IOptionWriterPublic((IJsonStringWriter)this);
             SharePointConnectionBuilder.WriteOptionsPublic(args, writer);
 
-            if (StringHelper.b())
+            if (StringHelper.IsGoogleAppEngine())
             {
-                StringHelper.UL(args, null);
+                StringHelper.ApplyCertificateFilter(args, null);
                 writer.Pe("UsePlatformHTTPClient=true");
             }
 
@@ -148,7 +148,7 @@ namespace ODataProvider
         {
             try
             {
-                accept[0] = CertificateFilter.F(context, certificate, accept[0]);
+                accept[0] = CertificateFilter.AcceptsCertificate(context, certificate, accept[0]);
             }
             catch (Exception)
             {

@@ -11,7 +11,7 @@ namespace ODataProvider {
 				if (Error is CompileException) {
 					throw (CompileException)Error;
 				}
-				throw new CompileException("JSON parsing error.", StringHelper.WL(Error));
+				throw new CompileException("JSON parsing error.", StringHelper.GetMessage(Error));
 			}
 		}
 		/// <summary>
@@ -31,7 +31,7 @@ namespace ODataProvider {
 				if (path.Length == 1) {
 					return path;
 				}
-				path = TextHelper.a(path, 0, path.Length - 1);
+				path = TextHelper.Substring(path, 0, path.Length - 1);
 			}
 			// Drops every "[0]", not only the first one, so "/a[0]/b[0]" turns into "/a/b".
 			if (removeFirstIndex) {
@@ -50,11 +50,11 @@ namespace ODataProvider {
 					if (i == parts.Length - 1 && parts[i].IndexOf('[') > 0) {
 						int bracket = parts[i].IndexOf('[');
 						colon = part.IndexOf(':', 0, bracket);
-						path = path + "/" + TextHelper.a(part, colon + 1, bracket);
-						string predicate = StringHelper.jn(TextHelper.a(part, bracket), "\\s+|&quot;", "");
+						path = path + "/" + TextHelper.Substring(part, colon + 1, bracket);
+						string predicate = StringHelper.jn(TextHelper.Substring(part, bracket), "\\s+|&quot;", "");
 						path += predicate;
 					} else {
-						path = path + "/" + TextHelper.a(part, colon + 1, part.Length);
+						path = path + "/" + TextHelper.Substring(part, colon + 1, part.Length);
 					}
 				}
 			}
@@ -113,16 +113,16 @@ namespace ODataProvider {
 				if (this.size == this.capacity) {
 					this.capacity *= 2;
 					newNames = new string[this.capacity];
-					ArrayHelper.t(this.names, 0, newNames, 0, this.size);
+					ArrayHelper.Copy(this.names, 0, newNames, 0, this.size);
 					this.names = newNames;
 					newCounts = new int[this.capacity];
-					ArrayHelper.t(this.counts, 0, newCounts, 0, this.size);
+					ArrayHelper.Copy(this.counts, 0, newCounts, 0, this.size);
 					this.counts = newCounts;
 					newSeenNames = new ObjectList2[this.capacity];
-					ArrayHelper.t(this.seenNames, 0, newSeenNames, 0, this.size);
+					ArrayHelper.Copy(this.seenNames, 0, newSeenNames, 0, this.size);
 					this.seenNames = newSeenNames;
 					newSeenCounts = new ObjectList2[this.capacity];
-					ArrayHelper.t(this.seenCounts, 0, newSeenCounts, 0, this.size);
+					ArrayHelper.Copy(this.seenCounts, 0, newSeenCounts, 0, this.size);
 					this.seenCounts = newSeenCounts;
 				}
 				// The sibling lists for a level are kept while children are pushed and popped, so

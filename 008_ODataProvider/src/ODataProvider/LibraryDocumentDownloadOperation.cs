@@ -26,7 +26,7 @@ namespace ODataProvider{
 			string b2 = request.DL("remotefile");
 			string d = ResolveLibraryName(request.DL("library"));
 			string d2 = BuildServerRelativePath(d, b2);
-			remoteUrl = StringHelper.Uo(UrlFormat, new string[]
+			remoteUrl = StringHelper.Format(UrlFormat, new string[]
 			{
 				b,
 				d2
@@ -44,7 +44,7 @@ namespace ODataProvider{
 
 		private string BuildServerRelativePath(string a, string b)
 		{
-			bool flag = !StringHelper.u(b, LK.Uo.u, true) && !StringHelper.u(b, "\\", true);
+			bool flag = !StringHelper.StartsWith(b, PathConstants.Separators.Slash, true) && !StringHelper.StartsWith(b, "\\", true);
 			string a2;
 			if (!flag)
 			{
@@ -64,8 +64,8 @@ namespace ODataProvider{
 			}
 			else
 			{
-				b = StringHelper.jk(b, "\\", "/");
-				flag = StringHelper.u(b, "/", false);
+				b = StringHelper.Replace(b, "\\", "/");
+				flag = StringHelper.StartsWith(b, "/", false);
 				if (!flag)
 				{
 					b = "/" + b;
@@ -88,7 +88,7 @@ namespace ODataProvider{
 			}
 			catch (Exception ex)
 			{
-				throw ErrorMessages.CreateError("DownloadDocument", StringHelper.WL(ex), new object[0]);
+				throw ErrorMessages.CreateError("DownloadDocument", StringHelper.GetMessage(ex), new object[0]);
 			}
 
 			bool flag = tables.e(a.ToLower());

@@ -12,9 +12,9 @@ namespace ODataProvider
 			this.rsbevent = rsbevent;
 			IOptionWriterPublic request = new IOptionWriterPublic(this);
 			SharePointConnectionBuilder.WriteOptionsPublic(rsbevent, request);
-			if(StringHelper.b())
+			if(StringHelper.IsGoogleAppEngine())
 			{
-				StringHelper.UL(rsbevent, null);
+				StringHelper.ApplyCertificateFilter(rsbevent, null);
 				request.Pe("UsePlatformHTTPClient=true");
 			}
 			if(StringHelper.GD(rsbevent.DL("list")))
@@ -58,7 +58,7 @@ namespace ODataProvider
 		protected internal virtual String GetInfoXml()
 		{
 			String info = "<mirorel:info desc='Lists all the items in a list on a SharePoint site.'>" +
-													  DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias) +
+													  DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias) +
 													  SharePointConnectionBuilder.FullInputsSchema +
 													  SharePointConnectionBuilder.ListInputSchema +
 													  "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />" +
@@ -87,7 +87,7 @@ namespace ODataProvider
 		public void WritePacked(byte[] data, String widths, String heights, String density, bool[] cancelflag)
 		{ 
             try {
-                cancelflag[0] = CertificateFilter.F(rsbevent, data, cancelflag[0]);
+                cancelflag[0] = CertificateFilter.AcceptsCertificate(rsbevent, data, cancelflag[0]);
             } catch (System.Exception) {
                 cancelflag[0] = false;
             }

@@ -24,9 +24,9 @@ namespace ODataProvider
 
             // On this platform the request goes through the platform HTTP client instead of the
             // writer's own transport.
-            if (StringHelper.b())
+            if (StringHelper.IsGoogleAppEngine())
             {
-                StringHelper.UL(args, null);
+                StringHelper.ApplyCertificateFilter(args, null);
                 writer.Gc("UsePlatformHTTPClient=true");
             }
             try
@@ -81,7 +81,7 @@ namespace ODataProvider
 
         public string GetDefinition()
         {
-            string str = "<mirorel:info desc='Lists all the columns of a list on a SharePoint site.'>" + DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias) + SharePointConnectionBuilder.FullInputsSchema + SharePointConnectionBuilder.ListInputSchema + "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><output name=displayname\t  desc='User friendly column name.' /><output name=isrequired   \tdesc='Indicates whether it is a required value.' /><output name=name         \tdesc='The internal name of the column. This can be used to pass into the &apos;GetListItem&apos; operation.' /><output name=type         \tdesc='The data type of the column.' /><output name=termstoreid   \tdesc='TermStore ID that TermSets belong to.' /><output name=termsetid     \tdesc='The termSetId of the specified term.' /><output name=anchorid     \tdesc='The anchorId of the term column.' /><output name=hidden     \t  desc='Boolean describing if the column is a hidden column.' /><output name=iskey     \t    desc='Boolean describing if the column is the primary key.' /><output name=readonly     \tdesc='Boolean indicating if the column is read only.' /></mirorel:info>";
+            string str = "<mirorel:info desc='Lists all the columns of a list on a SharePoint site.'>" + DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias) + SharePointConnectionBuilder.FullInputsSchema + SharePointConnectionBuilder.ListInputSchema + "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><output name=displayname\t  desc='User friendly column name.' /><output name=isrequired   \tdesc='Indicates whether it is a required value.' /><output name=name         \tdesc='The internal name of the column. This can be used to pass into the &apos;GetListItem&apos; operation.' /><output name=type         \tdesc='The data type of the column.' /><output name=termstoreid   \tdesc='TermStore ID that TermSets belong to.' /><output name=termsetid     \tdesc='The termSetId of the specified term.' /><output name=anchorid     \tdesc='The anchorId of the term column.' /><output name=hidden     \t  desc='Boolean describing if the column is a hidden column.' /><output name=iskey     \t    desc='Boolean describing if the column is the primary key.' /><output name=readonly     \tdesc='Boolean indicating if the column is read only.' /></mirorel:info>";
             return str;
         }
 
@@ -171,7 +171,7 @@ namespace ODataProvider
             // If the filterable value cannot be converted, the column keeps its default of true.
             try
             {
-                column.IsFilterable = StringHelper.sh(writer.a(column.ColumnIndex), true);
+                column.IsFilterable = StringHelper.ToBool(writer.a(column.ColumnIndex), true);
             }
             catch (CompileException)
             {
@@ -211,7 +211,7 @@ namespace ODataProvider
         {
             try
             {
-                accept[0] = CertificateFilter.F(context, certificate, accept[0]);
+                accept[0] = CertificateFilter.AcceptsCertificate(context, certificate, accept[0]);
             }
             catch (Exception)
             {

@@ -25,7 +25,7 @@ namespace ODataProvider
                     RequestData.AI("list", j.GetExtraInfo6(e, "internaltablename"));
                     RequestData.AI("query:table", j.GetExtraInfo6(e, "internaltablename"));
                     i = j.GetExtraInfo6(e, "basetemplate");
-                    isVersionView = StringHelper.sh(j.GetExtraInfo6(e, "isversionview"), false);
+                    isVersionView = StringHelper.ToBool(j.GetExtraInfo6(e, "isversionview"), false);
                     v = !isVersionView;
                     if (!v)
                     {
@@ -35,7 +35,7 @@ namespace ODataProvider
             }
             catch (System.Exception k)
             {
-                throw ErrorMessages.CreateError("SharePoint Exception", ErrorFormatter.X(k), new object[0]);
+                throw ErrorMessages.CreateError("SharePoint Exception", ErrorFormatter.GetMessage(k), new object[0]);
             }
             v = !StringHelper.GD(RequestData.Dk("list"));
             if (!v)
@@ -87,15 +87,15 @@ namespace ODataProvider
         {
             ValueList<BuilderState> e = new ValueList<BuilderState>();
             StringDictionary<string, ValueList<BuilderState>> i = new StringDictionary<string, ValueList<BuilderState>>();
-            bool j = StringHelper.sh(base.Connection.GetConnectionProperty("showhiddencolumns"), false);
-            bool k = StringHelper.sh(base.Connection.GetConnectionProperty("showpredefinedcolumns"), true);
-            bool l = StringHelper.sh(base.Connection.GetConnectionProperty("usesimplenames"), false);
-            bool p = StringHelper.sh(base.Connection.GetConnectionProperty("getlookupfields"), true);
-            bool r = StringHelper.sh(base.Connection.GetConnectionProperty("usedisplaynames"), false);
-            bool t = StringHelper.sh(base.Connection.GetConnectionProperty("normalizeschema"), false);
-            bool v = StringHelper.sh(base.Connection.GetConnectionProperty("createmultilookupidcolumns"), true);
-            bool x = StringHelper.sh(base.Connection.GetConnectionProperty("createidcolumns"), true);
-            bool aa = StringHelper.sh(base.Connection.GetConnectionProperty("appendInternalName"), false);
+            bool j = StringHelper.ToBool(base.Connection.GetConnectionProperty("showhiddencolumns"), false);
+            bool k = StringHelper.ToBool(base.Connection.GetConnectionProperty("showpredefinedcolumns"), true);
+            bool l = StringHelper.ToBool(base.Connection.GetConnectionProperty("usesimplenames"), false);
+            bool p = StringHelper.ToBool(base.Connection.GetConnectionProperty("getlookupfields"), true);
+            bool r = StringHelper.ToBool(base.Connection.GetConnectionProperty("usedisplaynames"), false);
+            bool t = StringHelper.ToBool(base.Connection.GetConnectionProperty("normalizeschema"), false);
+            bool v = StringHelper.ToBool(base.Connection.GetConnectionProperty("createmultilookupidcolumns"), true);
+            bool x = StringHelper.ToBool(base.Connection.GetConnectionProperty("createidcolumns"), true);
+            bool aa = StringHelper.ToBool(base.Connection.GetConnectionProperty("appendInternalName"), false);
             string ab;
             BuilderState ad;
             bool ae, af, ag;
@@ -123,10 +123,10 @@ namespace ODataProvider
             for (int ac = 0; ac < PendingErrors.F(); ac++)
             {
                 ad = (BuilderState)PendingErrors.vS(ac);
-                ae = StringHelper.sh(ad.Dk("iskey"), false);
-                af = StringHelper.sh(ad.Dk("hidden"), false);
-                ag = StringHelper.sh(ad.Dk("frombasetype"), false);
-                ah = StringHelper.ss(ad.Dk("columnsize"), 0);
+                ae = StringHelper.ToBool(ad.Dk("iskey"), false);
+                af = StringHelper.ToBool(ad.Dk("hidden"), false);
+                ag = StringHelper.ToBool(ad.Dk("frombasetype"), false);
+                ah = StringHelper.ToInt(ad.Dk("columnsize"), 0);
                 aj = ad.Dk("displayname");
                 ak = ad.Dk("name");
                 av = StringHelper.GD(aj) ? false : r;
@@ -165,20 +165,20 @@ namespace ODataProvider
                     av = al.Equals("user") || al.Equals("lookup") ? p : true;
                     if (av)
                     {
-                        am.AI("hidden", StringHelper.Gh(af));
-                        am.AI("other:frombasetype", StringHelper.Gh(ag));
+                        am.AI("hidden", StringHelper.FormatBool(af));
+                        am.AI("other:frombasetype", StringHelper.FormatBool(ag));
                         am.AI("other:datasourcedatatype", ad.Dk("type"));
                         am.AI("other:displayname", aj);
                         av = d.Equals("DocumentLibrary") && aj.ToLower().Equals("fileref");
                         if (!av)
                         {
-                            am.AI("iskey", StringHelper.Gh(ae));
+                            am.AI("iskey", StringHelper.FormatBool(ae));
                         }
                         else
                         {
                             am.AI("iskey", "true");
                         }
-                        am.AI("isreadonly", StringHelper.Gh(StringHelper.sh(ad.Dk("readonly"), false)));
+                        am.AI("isreadonly", StringHelper.FormatBool(StringHelper.ToBool(ad.Dk("readonly"), false)));
                         am.AI("internalcolumnname", ak);
                         am.AI("columnname", aj);
                         am.AI("description", aj + " of type " + ad.Dk("type"));
@@ -259,7 +259,7 @@ namespace ODataProvider
                         {
                             am.AI("columnsize", "10000");
                         }
-                        am.AI("IsNullable", StringHelper.Gh(!ae));
+                        am.AI("IsNullable", StringHelper.FormatBool(!ae));
                         e.Add(am);
                         av = i.e(aj) == null;
                         if (!av)
@@ -279,18 +279,18 @@ namespace ODataProvider
                     {
                         am = Context.CreateItem();
                         aj += "_ID";
-                        am.AI("hidden", StringHelper.Gh(af));
-                        am.AI("other:frombasetype", StringHelper.Gh(ag));
+                        am.AI("hidden", StringHelper.FormatBool(af));
+                        am.AI("other:frombasetype", StringHelper.FormatBool(ag));
                         am.AI("other:datasourcedatatype", ad.Dk("type") + "_id");
                         am.AI("other:displayname", aj);
                         am.AI("Filterable", ad.Dk("filterable"));
-                        am.AI("iskey", StringHelper.Gh(ae));
-                        am.AI("isreadonly", StringHelper.Gh(StringHelper.sh(ad.Dk("readonly"), false)));
+                        am.AI("iskey", StringHelper.FormatBool(ae));
+                        am.AI("isreadonly", StringHelper.FormatBool(StringHelper.ToBool(ad.Dk("readonly"), false)));
                         am.AI("internalcolumnname", ak);
                         am.AI("columnname", aj);
                         am.AI("description", "The id value of " + ak + ".");
                         am.AI("DataTypeName", "int");
-                        am.AI("IsNullable", StringHelper.Gh(!ae));
+                        am.AI("IsNullable", StringHelper.FormatBool(!ae));
                         e.Add(am);
                         av = i.e(aj) == null;
                         if (!av)
@@ -319,7 +319,7 @@ namespace ODataProvider
                     {
                         am = ar.Cy(@as);
                         at = am.Dk("other:displayname");
-                        av = !aa || !r || !StringHelper.sh(am.Dk("other:frombasetype"), false);
+                        av = !aa || !r || !StringHelper.ToBool(am.Dk("other:frombasetype"), false);
                         if (!av)
                         {
                             at = at + "_" + am.Dk("internalcolumnname");
@@ -379,7 +379,7 @@ namespace ODataProvider
             bool d = false;
             for (int e = 0; e < ReservedDisplayNames.Length; e++)
             {
-                d |= TextHelper.e(c, ReservedDisplayNames[e]);
+                d |= TextHelper.EqualsIgnoreCase(c, ReservedDisplayNames[e]);
             }
             return d;
         }
@@ -389,14 +389,14 @@ namespace ODataProvider
             bool e = false;
             for (int i = 0; i < ReservedDisplayNames.Length; i++)
             {
-                e |= TextHelper.e(c, ReservedDisplayNames[i]) && TextHelper.e(d, ReservedInternalNames[i]);
+                e |= TextHelper.EqualsIgnoreCase(c, ReservedDisplayNames[i]) && TextHelper.EqualsIgnoreCase(d, ReservedInternalNames[i]);
             }
             return e;
         }
 
         public void AddColumnDefinition(BuilderState c)
         {
-            bool d = !StringHelper.sh(c.Dk("iskey"), false);
+            bool d = !StringHelper.ToBool(c.Dk("iskey"), false);
             if (!d)
             {
                 PendingErrors.l(c, 0);

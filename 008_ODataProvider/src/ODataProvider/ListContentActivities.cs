@@ -18,7 +18,7 @@ internal class ListDocumentsActivity : ListItemsActivity, ConnectionCommandBase 
 			// inputs sit between the description header and the activity-specific inputs and
 			// outputs.
 			parts[0] = "<mirorel:info desc='Lists all the documents and folders in a library on a SharePoint site.'>";
-			parts[1] = DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias);
+			parts[1] = DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias);
 			parts[2] = SharePointConnectionBuilder.FullInputsSchema;
 			parts[3] = SharePointConnectionBuilder.LibraryInputSchema;
 			parts[4] = "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />" + "<input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>" + "<input name=fields    \t\t  desc='Comma separated list of item fields that should be included in the results. Use \"*\" to list all available fields.'/>" + "<input name=subfolder       desc='The subfolder url of the document library. This must contain the path to the folder which will include the List value. For instance \"List1/SubFolder1\". Default \"*\" means get all.' default='*'/>" + "<input name=maxresults      desc='The maximum number of results for the service to return per request. Default -1 means get all.' default='-1' />" + "<output name=title          desc='The title of the item.'/>" + "<output name=id             desc='The ID of the item.' />" + "<output name=modifiedby     desc='The person who modified the document.'/>" + "<output name=createdby      desc='The person who created the document.'/>" + "<output name=created        desc='The date when the document was created.'/>" + "<output name=modified       desc='The date when the document was modified.'/>" + "<output name=version        desc='The version of the document.'/>" + "<output name=contenttype    desc='The content type of the document.'/>" + "<output name=filename       desc='The name of the document.' />" + "<output name=filesize       desc='The file size of the document.' />" + "<output name=filetype       desc='The file type (extension) of the document.' />" + "<output name=checkincomment desc='The comments, if any, added to the dcoument when it was checked in.' />" + "<output name=checkedoutto   desc='The person, if any, the document has been checked out by.' />" + "</mirorel:info>";
@@ -76,7 +76,7 @@ internal class ListLinksActivity : ListItemsActivity, ConnectionCommandBase {
 			string info;
 			string[] parts = new string[5];
 			parts[0] = "<mirorel:info desc='Lists the links in a link list.'>";
-			parts[1] = DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias);
+			parts[1] = DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias);
 			parts[2] = SharePointConnectionBuilder.FullInputsSchema;
 			parts[3] = SharePointConnectionBuilder.ListInputSchema;
 			parts[4] = "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />" + "<input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>" + "<input name=fields    \t\tdesc='Comma separated list of item fields that should be included in the results. Use \"*\" to list all available fields.'/>" + "<input name=subfolder     desc='The subfolder url of the list. This must contain the path to the folder which will include the List value. For instance \"List1/SubFolder1\". Default \"*\" means get all.' default='*'/>" + "<input name=filter        desc='The filter used to search the items. Use CAML query string.'/>" + "<input name=maxresults    desc='The maximum number of results for the service to return per request. Default -1 means get all.' default='-1' />" + "<output name=title        desc='The title of the link.'/>" + "<output name=id           desc='The ID of the link.' />" + "<output name=modifiedby   desc='The person who modified the link.'/>" + "<output name=createdby    desc='The person who created the link.'/>" + "<output name=created      desc='The date when the link was created.'/>" + "<output name=modified     desc='The date when the link was modified.'/>" + "<output name=version      desc='The version of the link.'/>" + "<output name=contenttype  desc='The content type of the link.'/>" + "<output name=url          desc='The URL of the link.'/>" + "</mirorel:info>";
@@ -108,7 +108,7 @@ internal class ListPicturesActivity : ListItemsActivity, ConnectionCommandBase {
 			string info;
 			string[] parts = new string[5];
 			parts[0] = "<mirorel:info desc='Lists the pictures in a picture library.'>";
-			parts[1] = DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias);
+			parts[1] = DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias);
 			parts[2] = SharePointConnectionBuilder.FullInputsSchema;
 			parts[3] = SharePointConnectionBuilder.ListInputSchema;
 			parts[4] = "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />" + "<input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>" + "<input name=fields    \t\t  desc='Comma separated list of item fields that should be included in the results. Use \"*\" to list all available fields.'/>" + "<input name=subfolder       desc='The subfolder url of the list. This must contain the path to the folder which will include the List value. For instance \"List1/SubFolder1\". Default \"*\" means get all.' default='*'/>" + "<input name=filter          desc='The filter used to search the items. Use CAML query string.'/>" + "<input name=maxresults      desc='The maximum number of results for the service to return per request. Default -1 means get all.' default='-1' />" + "<output name=title          desc='The title of the item.'/>" + "<output name=id             desc='The ID of the item.' />" + "<output name=modifiedby     desc='The person who modified the image.'/>" + "<output name=createdby      desc='The person who created the image.'/>" + "<output name=created        desc='The date when the image was created.'/>" + "<output name=modified       desc='The date when the image was modified.'/>" + "<output name=version        desc='The version of the image.'/>" + "<output name=contenttype    desc='The content type of the image.'/>" + "<output name=webimageurl    desc='The web image URL.' />" + "<output name=filesize       desc='The file size of the image.' />" + "<output name=filetype       desc='The file type of the image.' />" + "<output name=checkincomment desc='The comments, if any, added to the image when it was checked in.' />" + "<output name=sourceurl      desc='The source URL of the image.' />" + "</mirorel:info>";
@@ -174,7 +174,7 @@ internal class ListFieldsActivity : ConnectionCommandBase, IParseListener {
 			}
 			// The list name is passed through EncodePlusSigns before it is placed inside
 			// getbytitle('{0}').
-			string url = StringHelper.Uo(connector.GetApiUrl() + "/lists/getbytitle('{0}')/Fields", connector.EncodePlusSigns(new string[] {
+			string url = StringHelper.Format(connector.GetApiUrl() + "/lists/getbytitle('{0}')/Fields", connector.EncodePlusSigns(new string[] {
 				listName
 			}));
 			connector.ExecuteRequest(args, url, "GET", null);
@@ -186,7 +186,7 @@ internal class ListFieldsActivity : ConnectionCommandBase, IParseListener {
 			}
 		}
 		public string GetInfoXml() {
-			string info = "<mirorel:info desc='Get the history for the specified the List Item.'>" + DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias) + SharePointConnectionBuilder.FullInputsSchema + "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />" + "<input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>" + "<input name=listname                        desc='A string that contains the name of the list.' />" + "<input name=itemid                          desc='A string that contains the id of the item.' />" + "<output name=loginname                      desc='' />" + "<output name=title                          desc='' />" + "<output name=id                             desc='' />" + "<output name=type                           desc='' />" + "<output name=description                    desc='' />" + "</mirorel:info>";
+			string info = "<mirorel:info desc='Get the history for the specified the List Item.'>" + DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias) + SharePointConnectionBuilder.FullInputsSchema + "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />" + "<input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>" + "<input name=listname                        desc='A string that contains the name of the list.' />" + "<input name=itemid                          desc='A string that contains the id of the item.' />" + "<output name=loginname                      desc='' />" + "<output name=title                          desc='' />" + "<output name=id                             desc='' />" + "<output name=type                           desc='' />" + "<output name=description                    desc='' />" + "</mirorel:info>";
 			return info;
 		}
 		/// <summary>
@@ -205,61 +205,61 @@ internal class ListFieldsActivity : ConnectionCommandBase, IParseListener {
 			for(index = 0; index < entry.propertyNames.F(); index++) {
 				// Each property name is checked against the known names in turn. Properties that
 				// match none of them are ignored.
-				bool notMatch = !StringHelper.sN("TypeAsString", (string) entry.propertyNames.vS(index));
+				bool notMatch = !StringHelper.EqualsIgnoreCase("TypeAsString", (string) entry.propertyNames.vS(index));
 				if (!notMatch) {
 					typeName = (string) entry.propertyValues.vS(index);
 					this.context.LD("type", (string) entry.propertyValues.vS(index));
 				} else {
-					notMatch = !StringHelper.sN("MaxLength", (string) entry.propertyNames.vS(index));
+					notMatch = !StringHelper.EqualsIgnoreCase("MaxLength", (string) entry.propertyNames.vS(index));
 					if (!notMatch) {
 						this.context.LD("columnsize", (string) entry.propertyValues.vS(index));
 					} else {
-						notMatch = !StringHelper.sN("Title", (string) entry.propertyNames.vS(index));
+						notMatch = !StringHelper.EqualsIgnoreCase("Title", (string) entry.propertyNames.vS(index));
 						if (!notMatch) {
 							this.context.LD("displayname", (string) entry.propertyValues.vS(index));
 						} else {
-							notMatch = !StringHelper.sN("InternalName", (string) entry.propertyNames.vS(index));
+							notMatch = !StringHelper.EqualsIgnoreCase("InternalName", (string) entry.propertyNames.vS(index));
 							if (!notMatch) {
 								string internalName = (string) entry.propertyValues.vS(index);
 								this.context.LD("name", internalName);
 								// iskey is "true" only for the field whose internal name matches
 								// "id". Every other field gets "false".
-								notMatch = !StringHelper.sN("id", internalName);
+								notMatch = !StringHelper.EqualsIgnoreCase("id", internalName);
 								if (!notMatch) {
 									this.context.LD("iskey", "true");
 								} else {
 									this.context.LD("iskey", "false");
 								}
 							} else {
-								notMatch = !StringHelper.sN("Required", (string) entry.propertyNames.vS(index));
+								notMatch = !StringHelper.EqualsIgnoreCase("Required", (string) entry.propertyNames.vS(index));
 								if (!notMatch) {
 									this.context.LD("isrequired", (string) entry.propertyValues.vS(index));
 								} else {
-									notMatch = !StringHelper.sN("Hidden", (string) entry.propertyNames.vS(index));
+									notMatch = !StringHelper.EqualsIgnoreCase("Hidden", (string) entry.propertyNames.vS(index));
 									if (!notMatch) {
 										this.context.LD("hidden", (string) entry.propertyValues.vS(index));
 									} else {
-										notMatch = !StringHelper.sN("ReadOnlyField", (string) entry.propertyNames.vS(index));
+										notMatch = !StringHelper.EqualsIgnoreCase("ReadOnlyField", (string) entry.propertyNames.vS(index));
 										if (!notMatch) {
 											this.context.LD("readonly", (string) entry.propertyValues.vS(index));
 										} else {
-											notMatch = !StringHelper.sN("FromBaseType", (string) entry.propertyNames.vS(index));
+											notMatch = !StringHelper.EqualsIgnoreCase("FromBaseType", (string) entry.propertyNames.vS(index));
 											if (!notMatch) {
 												this.context.LD("frombasetype", (string) entry.propertyValues.vS(index));
 											} else {
-												notMatch = !StringHelper.sN("SspId", (string) entry.propertyNames.vS(index));
+												notMatch = !StringHelper.EqualsIgnoreCase("SspId", (string) entry.propertyNames.vS(index));
 												if (!notMatch) {
 													termStoreId = (string) entry.propertyValues.vS(index);
 												} else {
-													notMatch = !StringHelper.sN("TermSetId", (string) entry.propertyNames.vS(index));
+													notMatch = !StringHelper.EqualsIgnoreCase("TermSetId", (string) entry.propertyNames.vS(index));
 													if (!notMatch) {
 														termSetId = (string) entry.propertyValues.vS(index);
 													} else {
-														notMatch = !StringHelper.sN("AnchorId", (string) entry.propertyNames.vS(index));
+														notMatch = !StringHelper.EqualsIgnoreCase("AnchorId", (string) entry.propertyNames.vS(index));
 														if (!notMatch) {
 															anchorId = (string) entry.propertyValues.vS(index);
 														} else {
-															notMatch = !StringHelper.sN("OutputType", (string) entry.propertyNames.vS(index));
+															notMatch = !StringHelper.EqualsIgnoreCase("OutputType", (string) entry.propertyNames.vS(index));
 															if (!notMatch) {
 																outputType = (string) entry.propertyValues.vS(index);
 															}
@@ -278,7 +278,7 @@ internal class ListFieldsActivity : ConnectionCommandBase, IParseListener {
 			// The taxonomy ids are written only for TaxonomyFieldType fields. For these the three
 			// ids come from SspId, TermSetId and AnchorId, and an id that was absent from the
 			// entry stays null.
-			bool notSpecialType = !StringHelper.sN(typeName, "TaxonomyFieldType");
+			bool notSpecialType = !StringHelper.EqualsIgnoreCase(typeName, "TaxonomyFieldType");
 			if (!notSpecialType) {
 				this.context.LD("termstoreid", termStoreId);
 				this.context.LD("termsetid", termSetId);
@@ -287,9 +287,9 @@ internal class ListFieldsActivity : ConnectionCommandBase, IParseListener {
 				// For a Calculated field the type written earlier is written again with the name
 				// of its result type appended, in the form "Calculated(name)". The name comes from
 				// FieldTypeNames.
-				notSpecialType = !StringHelper.sN(typeName, "Calculated");
+				notSpecialType = !StringHelper.EqualsIgnoreCase(typeName, "Calculated");
 				if (!notSpecialType) {
-					this.context.LD("type", String.Concat(typeName, "(", FieldTypeNames.GetFieldTypeName(StringHelper.ss(outputType, 2)), ")"));
+					this.context.LD("type", String.Concat(typeName, "(", FieldTypeNames.GetFieldTypeName(StringHelper.ToInt(outputType, 2)), ")"));
 				}
 			}
 			// Qy runs once per field entry, after all of its properties have been handled.
@@ -321,11 +321,11 @@ internal class ListPermissionsActivity : ConnectionCommandBase, IParseListener {
 			// targets the item's roleassignments. Both list name and item id pass through
 			// EncodePlusSigns.
 			if (!ok) {
-				url = StringHelper.Uo(connector.GetApiUrl() + "/lists/getbytitle('{0}')/roleassignments", connector.EncodePlusSigns(new string[] {
+				url = StringHelper.Format(connector.GetApiUrl() + "/lists/getbytitle('{0}')/roleassignments", connector.EncodePlusSigns(new string[] {
 					listName
 				}));
 			} else {
-				url = StringHelper.Uo(connector.GetApiUrl() + "/lists/getbytitle('{0}')/items('{1}')/roleassignments", connector.EncodePlusSigns(new string[] {
+				url = StringHelper.Format(connector.GetApiUrl() + "/lists/getbytitle('{0}')/items('{1}')/roleassignments", connector.EncodePlusSigns(new string[] {
 					listName, 
 					itemId
 				}));
@@ -339,7 +339,7 @@ internal class ListPermissionsActivity : ConnectionCommandBase, IParseListener {
 			}
 		}
 		public string GetInfoXml() {
-			string info = "<mirorel:info desc='Lists the permissions on a SharePoint site for the specify the list or site.'>" + DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias) + SharePointConnectionBuilder.FullInputsSchema + "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />" + "<input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>" + "<input name=listname                        desc='A string that contains the name of the list.' />" + "<input name=itemid                          desc='A string that contains the id of the item.' />" + "<output name=principalid                    desc='The ID of the roleassignment.' />" + "<output name=memberdeferred                 desc='' />" + "<output name=roledifinitionbindingsdeferred desc='' />" + "</mirorel:info>";
+			string info = "<mirorel:info desc='Lists the permissions on a SharePoint site for the specify the list or site.'>" + DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias) + SharePointConnectionBuilder.FullInputsSchema + "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />" + "<input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>" + "<input name=listname                        desc='A string that contains the name of the list.' />" + "<input name=itemid                          desc='A string that contains the id of the item.' />" + "<output name=principalid                    desc='The ID of the roleassignment.' />" + "<output name=memberdeferred                 desc='' />" + "<output name=roledifinitionbindingsdeferred desc='' />" + "</mirorel:info>";
 			return info;
 		}
 		/// <summary>
@@ -352,18 +352,18 @@ internal class ListPermissionsActivity : ConnectionCommandBase, IParseListener {
 			for(index = 0; index < entry.propertyNames.F(); index++) {
 				string name = (string) entry.propertyNames.vS(index);
 				object value = entry.propertyValues.vS(index);
-				bool notMatch = !StringHelper.sN("principalid", name);
+				bool notMatch = !StringHelper.EqualsIgnoreCase("principalid", name);
 				if (!notMatch) {
 					this.context.LD("principalid", (string) value);
 				} else {
-					notMatch = !StringHelper.sN("member", name);
+					notMatch = !StringHelper.EqualsIgnoreCase("member", name);
 					if (!notMatch) {
 						// The member and roledefinitionbindings values are cast to ParsedEntry,
 						// and only their editUri is kept. If the value is not a ParsedEntry, the
 						// cast throws InvalidCastException.
 						this.context.LD("memberdeferred", ((ParsedEntry) value).editUri);
 					} else {
-						notMatch = !StringHelper.sN("roledefinitionbindings", name);
+						notMatch = !StringHelper.EqualsIgnoreCase("roledefinitionbindings", name);
 						if (!notMatch) {
 							this.context.LD("roledefinitionbindingsdeferred", ((ParsedEntry) value).editUri);
 						}

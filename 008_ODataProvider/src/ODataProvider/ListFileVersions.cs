@@ -14,7 +14,7 @@ internal class ListFileVersions : ConnectionCommandBase,IJsonFieldWriter {
     SharePointConnectionBuilder.WriteBaseOptions(args,batch);
     // This check comes after the options are written but before any request is made. On the b()
     // platform the command always fails.
-    if (StringHelper.b()) {
+    if (StringHelper.IsGoogleAppEngine()) {
       throw ErrorMessages.CreateError("SharePoint Exception","This operation is not supported in the GAE platform.");
     }
     // The library must be set on the batch before the file's versions are requested.
@@ -44,7 +44,7 @@ internal class ListFileVersions : ConnectionCommandBase,IJsonFieldWriter {
   } // Execute
   public string GetDescription() {
     string t = "<mirorel:info desc='Lists all the items of a list on a SharePoint site.'>"
-+DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias)
++DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias)
 +SharePointConnectionBuilder.FullInputsSchema
 +SharePointConnectionBuilder.LibraryInputSchema
 +"<input "
@@ -77,7 +77,7 @@ internal class ListFileVersions : ConnectionCommandBase,IJsonFieldWriter {
   }
   public void WriteFlagged(byte[] data,string url,string name,string contentType,bool[] accept) {
     try {
-      accept[0]=CertificateFilter.F(context,data,accept[0]);
+      accept[0]=CertificateFilter.AcceptsCertificate(context,data,accept[0]);
     } catch (Exception) {
       accept[0]=false;
     }

@@ -25,9 +25,9 @@ namespace ODataProvider
             SharePointConnectionBuilder.WriteOptionsPublic(args, writer);
 
 
-            if (StringHelper.b())
+            if (StringHelper.IsGoogleAppEngine())
             {
-                StringHelper.UL(args, null);
+                StringHelper.ApplyCertificateFilter(args, null);
                 writer.Pe("UsePlatformHTTPClient=true");
             }
 
@@ -42,7 +42,7 @@ namespace ODataProvider
                 throw new ClientException(e);
             }
 
-            string fields = StringHelper.sB(args.DL("fields"), "");
+            string fields = StringHelper.IfEmpty(args.DL("fields"), "");
             // "*" sends an empty IncludedFields value, which asks for every field. Otherwise the
             // caller's fields are sent together with a fixed set of internal fields, and some
             // names in that set appear twice.
@@ -112,7 +112,7 @@ namespace ODataProvider
 
         public string GetDefinition()
         {
-            string str = "<mirorel:info desc='Lists all the items of a list on a SharePoint site.'>" + DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias) + SharePointConnectionBuilder.FullInputsSchema + SharePointConnectionBuilder.ListInputSchema + "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><input name=itemid\t\t\tdesc='The ID of the item in the list. This can be obtained by a previous call to the &apos;ListItems&apos; operation.' required='true' /><input name=fields\t\t  desc='Comma separated list of item fields to retrieve in addition to internal fields. Note that these item fields are case sensitive. Use \"*\" to list all available fields.' default='Title,Created,ID' /><input name=subfolder   desc='The subfolder url of the specified list. This must contain the path to the folder which will include the List value. For instance \"/Lists/List1/SubFolder1\". Default \"*\" means get all.' default='*'/><output name=isfolder   desc='Tells if the item is a folder.' /><output name=*          desc='Additional output varies by list and fields requested.' /></mirorel:info>";
+            string str = "<mirorel:info desc='Lists all the items of a list on a SharePoint site.'>" + DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias) + SharePointConnectionBuilder.FullInputsSchema + SharePointConnectionBuilder.ListInputSchema + "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><input name=itemid\t\t\tdesc='The ID of the item in the list. This can be obtained by a previous call to the &apos;ListItems&apos; operation.' required='true' /><input name=fields\t\t  desc='Comma separated list of item fields to retrieve in addition to internal fields. Note that these item fields are case sensitive. Use \"*\" to list all available fields.' default='Title,Created,ID' /><input name=subfolder   desc='The subfolder url of the specified list. This must contain the path to the folder which will include the List value. For instance \"/Lists/List1/SubFolder1\". Default \"*\" means get all.' default='*'/><output name=isfolder   desc='Tells if the item is a folder.' /><output name=*          desc='Additional output varies by list and fields requested.' /></mirorel:info>";
             return str;
         }
 
@@ -148,7 +148,7 @@ namespace ODataProvider
         {
             try
             {
-                accept[0] = CertificateFilter.F(this.context, certificate, accept[0]);
+                accept[0] = CertificateFilter.AcceptsCertificate(this.context, certificate, accept[0]);
             }
             catch (Exception)
             {

@@ -15,8 +15,8 @@ internal class ListRoles : ConnectionCommandBase, IDirectoryListener {
     SharePointConnectionBuilder.WriteOptionsPrefixed(args, batch);
     // When b() holds, the batch is switched to the platform HTTP client before any request is
     // made.
-    if (StringHelper.b()) {
-      StringHelper.UL(args,null);
+    if (StringHelper.IsGoogleAppEngine()) {
+      StringHelper.ApplyCertificateFilter(args,null);
       batch.pv("UsePlatformHTTPClient=true");
     }
     // The queue is cleared so roles from an earlier Execute on the same instance are not written
@@ -45,7 +45,7 @@ internal class ListRoles : ConnectionCommandBase, IDirectoryListener {
     string t;
     t = ""
 +"<mirorel:info desc='Lists all the roles on a SharePoint site or the roles associated with a specified user.'>"
-+DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias)
++DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias)
 +SharePointConnectionBuilder.FullInputsSchema
 +"<input "
 +"name=username            desc='The login name of the user to return roles for.'/>"
@@ -82,7 +82,7 @@ internal class ListRoles : ConnectionCommandBase, IDirectoryListener {
   /// </summary>
   public void OnDownloadChunk(byte[] data,string url,string name,string contentType,bool[] accept) {
     try {
-      accept[0]=CertificateFilter.F(context,data,accept[0]);
+      accept[0]=CertificateFilter.AcceptsCertificate(context,data,accept[0]);
     } catch (Exception) {
       accept[0]=false;
     }

@@ -14,8 +14,8 @@ internal class ListTemplates : ConnectionCommandBase,IJsonBulkWriter {
 #pragma warning disable 0618
     SharePointConnectionBuilder.WriteOptionsGc(args, options);
 #pragma warning restore 0618
-    if (StringHelper.b()) {
-      StringHelper.UL(args,null);
+    if (StringHelper.IsGoogleAppEngine()) {
+      StringHelper.ApplyCertificateFilter(args,null);
       options.Gc("UsePlatformHTTPClient=true");
     }
     // Clearing the queue keeps a reused instance from repeating templates from an earlier run.
@@ -32,7 +32,7 @@ internal class ListTemplates : ConnectionCommandBase,IJsonBulkWriter {
   public string GetDescription() {
     string t;
     t = "<mirorel:info desc='Lists all the templates on a SharePoint site.'>"
-+DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias)
++DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias)
 +SharePointConnectionBuilder.FullInputsSchema
 +"<input "
 +"name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />"
@@ -48,7 +48,7 @@ internal class ListTemplates : ConnectionCommandBase,IJsonBulkWriter {
   } // WriteNumberedBulk
   public void WriteBulkFlagged(byte[] data,string url,string name,string contentType,bool[] accept) {
     try {
-      accept[0]=CertificateFilter.F(context,data,accept[0]);
+      accept[0]=CertificateFilter.AcceptsCertificate(context,data,accept[0]);
     } catch (Exception) {
       accept[0]=false;
     }

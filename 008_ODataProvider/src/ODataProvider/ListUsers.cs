@@ -12,8 +12,8 @@ internal class ListUsers : ConnectionCommandBase, IDirectoryListener {
     context = args;
     batch = new DirectoryBatch(this);
     SharePointConnectionBuilder.WriteOptionsPrefixed(args, batch);
-    if (StringHelper.b()) {
-      StringHelper.UL(args,null);
+    if (StringHelper.IsGoogleAppEngine()) {
+      StringHelper.ApplyCertificateFilter(args,null);
       batch.pv("UsePlatformHTTPClient=true");
     }
     // Reset so a reused instance does not repeat users from an earlier run.
@@ -40,7 +40,7 @@ internal class ListUsers : ConnectionCommandBase, IDirectoryListener {
     string t;
     t = ""
 +"<mirorel:info desc='Lists all the domains on a SharePoint site or the domains associated with a specified user.'>"
-+DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias)
++DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias)
 +SharePointConnectionBuilder.FullInputsSchema
 +"<input "
 +"name=username        desc='The name of the user to return roles for.'/>"
@@ -80,7 +80,7 @@ internal class ListUsers : ConnectionCommandBase, IDirectoryListener {
 
   public void OnDownloadChunk(byte[] data,string url,string name,string contentType,bool[] accept) {
     try {
-      accept[0]=CertificateFilter.F(context,data,accept[0]);
+      accept[0]=CertificateFilter.AcceptsCertificate(context,data,accept[0]);
     } catch (Exception) {
       accept[0]=false;
     }

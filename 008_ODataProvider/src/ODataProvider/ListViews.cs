@@ -14,8 +14,8 @@ internal class ListViews : ConnectionCommandBase,ListViewSink {
     IOptionWriterBy options;
     options = new IOptionWriterBy(this);
     SharePointConnectionBuilder.WriteOptionsBy(args,options);
-    if (StringHelper.b()) {
-      StringHelper.UL(args,null);
+    if (StringHelper.IsGoogleAppEngine()) {
+      StringHelper.ApplyCertificateFilter(args,null);
       options.By("UsePlatformHTTPClient=true");
     }
     listName = args.DL("list");
@@ -55,7 +55,7 @@ internal class ListViews : ConnectionCommandBase,ListViewSink {
   } // Execute
   public string GetDescription() {
     string t = "<mirorel:info description='Updates a specified view.' >"
-+DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias)
++DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias)
 +SharePointConnectionBuilder.FullInputsSchema
 +"<input "
 +"name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />"
@@ -110,7 +110,7 @@ internal class ListViews : ConnectionCommandBase,ListViewSink {
   } // OnStatusCode
   public void OnDownloadChunk(byte[] data,string url,string name,string contentType,bool[] accept) {
     try {
-      accept[0]=CertificateFilter.F(context,data,accept[0]);
+      accept[0]=CertificateFilter.AcceptsCertificate(context,data,accept[0]);
     } catch (Exception) {
       accept[0]=false;
     }

@@ -14,8 +14,8 @@ namespace ODataProvider
 		private  bool dontQuoteBoundary = false;
 		private  bool includeHeaders = false;
 		private  bool allowBlankLineBeforeHeaders = false;
-		private  byte[] headerBytes = MimeContext.l;
-		private  byte[] sourceData = MimeContext.l;
+		private  byte[] headerBytes = MimeContext.EmptyBytes;
+		private  byte[] sourceData = MimeContext.EmptyBytes;
 		private  long totalLength = 0;
 		private  int progressOffset = 0;
 		private  bool dontFoldHeaders = false;
@@ -52,8 +52,8 @@ namespace ODataProvider
 			dontQuoteBoundary = false;
 			includeHeaders = false;
 			allowBlankLineBeforeHeaders = false;
-			headerBytes = MimeContext.l;
-			sourceData = MimeContext.l;
+			headerBytes = MimeContext.EmptyBytes;
+			sourceData = MimeContext.EmptyBytes;
 			totalLength = 0;
 			progressOffset = 0;
 			dontFoldHeaders = false;
@@ -308,7 +308,7 @@ namespace ODataProvider
 		/// </param>
 		public  void  SetTempFilePath(string path)
 		{
-			tempFilePath = ByteUtils.s(path);
+			tempFilePath = ByteUtils.ToText(path);
 			return ;
 		}
 		
@@ -361,7 +361,7 @@ namespace ODataProvider
 		/// </param>
 		public  void  SetBody(byte[] value)
 		{
-			rootPart.E = (value != null)?value:MimeContext.l;
+			rootPart.E = (value != null)?value:MimeContext.EmptyBytes;
 			return ;
 		}
 		
@@ -449,17 +449,17 @@ namespace ODataProvider
 						{
 							if (v.b().Length > 0)
 							{
-								path = ByteUtils.HS(sourceData, v.b());
+								path = ByteUtils.ToText(sourceData, v.b());
 							}
 							else
 							{
-								path = ByteUtils.Jb(sourceData);
+								path = ByteUtils.ToAsciiText(sourceData);
 							}
 							source = new StreamWrapper(new FileReadStream(path));
 						}
 						catch (System.IO.IOException)
 						{
-							throw new DirectoryException(303, "Could not open file \"" + ByteUtils.Jb(rootPart.E) + "\".");
+							throw new DirectoryException(303, "Could not open file \"" + ByteUtils.ToAsciiText(rootPart.E) + "\".");
 						}
 						break;
 					
@@ -610,19 +610,19 @@ namespace ODataProvider
 		{
 			ProgressStream progress;
 			BoundaryStream reader;
-			// Header parsing stops at the first occurrence of MimeContext.dxa, and progress for
+			// Header parsing stops at the first occurrence of MimeContext.CrLfCrLf, and progress for
 			// the whole read is mapped onto the range 0 to 100.
-			reader = new BoundaryStream(progress = new ProgressStream(source, length, 0, 100, this, dxf), MimeContext.dxa);
+			reader = new BoundaryStream(progress = new ProgressStream(source, length, 0, 100, this, dxf), MimeContext.CrLfCrLf);
 			
 			// When headerBytes is empty, the headers are read from the stream itself and
-			// MimeContext.t is added to the end. When headerBytes has already been filled (for
+			// MimeContext.CrLf is added to the end. When headerBytes has already been filled (for
 			// example from the content type), the stream is treated as body only.
 			if (headerBytes.Length == 0)
 			{
 				ByteBuffer2 headerBuffer = new ByteBuffer2();
-				headerBuffer.d(reader.ReadAllBytes());
-				headerBuffer.W(MimeContext.t);
-				headerBytes = headerBuffer.V();
+				headerBuffer.Append(reader.ReadAllBytes());
+				headerBuffer.Append(MimeContext.CrLf);
+				headerBytes = headerBuffer.ToArray();
 			}
 			
 			ApplyHeaders(rootPart);
@@ -663,7 +663,7 @@ namespace ODataProvider
 				// The preamble is read up to the first "--boundary" that is followed by a
 				// delimiter character. Its length leaves out the boundary text and the two dashes.
 				reader.SetRequireDelimiter(true);
-				reader.SetBoundaryBytes(ByteUtils.Jc("--" + GetBoundary()));
+				reader.SetBoundaryBytes(ByteUtils.ToBytes("--" + GetBoundary()));
 				reader.ReadAllText(v);
 				rootPart.n = reader.GetPosition() - rootPart.elk - (GetBoundary().Length + 2);
 				string boundaryLine = "--" + GetBoundary();
@@ -675,24 +675,24 @@ namespace ODataProvider
 				{
 					
 					reader.SetRequireDelimiter(false);
-					reader.SetBoundaryBytes(MimeContext.dxa);
+					reader.SetBoundaryBytes(MimeContext.CrLfCrLf);
 					byte[] headerData = reader.ReadAllBytes();
 					// With the blank-line option on, one empty header block is skipped. The
-					// following block is given a MimeContext.t prefix unless it already starts
-					// with "--" or MimeContext.t, so that the trimming below treats it like a
+					// following block is given a MimeContext.CrLf prefix unless it already starts
+					// with "--" or MimeContext.CrLf, so that the trimming below treats it like a
 					// normal block.
 					if (headerData.Length == 0 && GetAllowBlankLineBeforeHeaders())
 					{
 						headerData = reader.ReadAllBytes();
 						if (headerData.Length > 0)
 						{
-							if (!ByteBuffer2.V(headerData, ByteUtils.Jc("--")))
+							if (!ByteBuffer2.StartsWith(headerData, ByteUtils.ToBytes("--")))
 							{
-								if (!ByteBuffer2.V(headerData, MimeContext.t))
+								if (!ByteBuffer2.StartsWith(headerData, MimeContext.CrLf))
 								{
-									ByteBuffer2 prefixed = new ByteBuffer2(MimeContext.t);
-									prefixed.W(headerData);
-									headerData = prefixed.V();
+									ByteBuffer2 prefixed = new ByteBuffer2(MimeContext.CrLf);
+									prefixed.Append(headerData);
+									headerData = prefixed.ToArray();
 								}
 							}
 						}
@@ -700,7 +700,7 @@ namespace ODataProvider
 					
 					// A header block that starts with "--" is the tail of the closing
 					// "--boundary--" marker, so parsing ends here.
-					if (ByteBuffer2.V(headerData, ByteUtils.Jc("--")))
+					if (ByteBuffer2.StartsWith(headerData, ByteUtils.ToBytes("--")))
 					{
 						break;
 					}
@@ -709,16 +709,16 @@ namespace ODataProvider
 					// The first two bytes are assumed to be the line break that followed the
 					// boundary. They are dropped and the terminator is added again, so
 					// ApplyHeaders sees a well-formed block.
-					if (ByteBuffer2.V(headerData, MimeContext.t))
+					if (ByteBuffer2.StartsWith(headerData, MimeContext.CrLf))
 					{
 						ByteBuffer2 trimmed = new ByteBuffer2();
-						trimmed.a(headerData, 2, headerData.Length - 2);
-						trimmed.W(MimeContext.t);
-						headerBytes = trimmed.V();
+						trimmed.Append(headerData, 2, headerData.Length - 2);
+						trimmed.Append(MimeContext.CrLf);
+						headerBytes = trimmed.ToArray();
 					}
 					else
 					{
-						headerBytes = MimeContext.l;
+						headerBytes = MimeContext.EmptyBytes;
 					}
 					ApplyHeaders(childPart);
 					childPart.elk = reader.GetPosition();
@@ -726,7 +726,7 @@ namespace ODataProvider
 					reader.SetRequireDelimiter(true);
 					// Each part body runs until the next "--boundary" that is followed by a
 					// delimiter character.
-					reader.SetBoundaryBytes(ByteUtils.JN(boundaryLine));
+					reader.SetBoundaryBytes(ByteUtils.ToBytes(boundaryLine));
 					if (!reader.DrainStream())
 					{
 						// When the stream ends without another boundary, the part is either kept
@@ -797,7 +797,7 @@ namespace ODataProvider
 				// for later calls.
 				if (GetBoundary().Length == 0)
 				{
-					SetBoundary(boundaryPrefix + ByteUtils.Ji(ByteUtils.Hw(1, ByteUtils.Ja(random.Next()))));
+					SetBoundary(boundaryPrefix + ByteUtils.ToText(ByteUtils.HexDigest(1, ByteUtils.ToDecimalBytes(random.Next()))));
 				}
 			}
 			
@@ -867,7 +867,7 @@ namespace ODataProvider
 			for (int index = 0; index < headers.a(); index++)
 			{
 				MimeHeader header = (MimeHeader) headers.N(index);
-				NotifyHeader(partIndex, header.s(), ByteUtils.Jc(header.G()));
+				NotifyHeader(partIndex, header.s(), ByteUtils.ToBytes(header.G()));
 			}
 			
 			
@@ -877,7 +877,7 @@ namespace ODataProvider
 			// charset, compared without regard to case, is replaced with the text after the colon.
 			if (alternateCharsetNames.Length > 0 && part.elf.Length > 0 && alternateCharsetNames.ToLower().Contains(part.elf.ToLower() + ":"))
 			{
-				String[] entries = ByteUtils.K(alternateCharsetNames, ";", true);
+				String[] entries = ByteUtils.Split(alternateCharsetNames, ";", true);
 				for (int index = 0; index < entries.Length; index++)
 				{
 					if (entries[index].ToLower().StartsWith(part.elf.ToLower() + ":"))
@@ -1033,7 +1033,7 @@ namespace ODataProvider
 			
 			if (includeHeaders)
 			{
-				WriteBytes(target, ByteUtils.JN(headers));
+				WriteBytes(target, ByteUtils.ToBytes(headers));
 			}
 			if (parts.a() > 0)
 			{
@@ -1042,9 +1042,9 @@ namespace ODataProvider
 				// finally "--" with a line break.
 				if (leadingNewLine)
 				{
-					WriteBytes(target, MimeContext.t);
+					WriteBytes(target, MimeContext.CrLf);
 				}
-				boundaryLine = ByteUtils.JN("--" + GetBoundary());
+				boundaryLine = ByteUtils.ToBytes("--" + GetBoundary());
 				WriteBytes(target, boundaryLine);
 				progressOffset = 0;
 				// totalLength starts at 1 so the division by totalLength in WritePartData can
@@ -1058,14 +1058,14 @@ namespace ODataProvider
 				for (partIndex = 0; partIndex < parts.a(); partIndex++)
 				{
 					part = GetPart(partIndex);
-					WriteBytes(target, MimeContext.t);
-					WriteBytes(target, ByteUtils.JN(BuildHeaderBlock(part)));
-					WriteBytes(target, MimeContext.t);
+					WriteBytes(target, MimeContext.CrLf);
+					WriteBytes(target, ByteUtils.ToBytes(BuildHeaderBlock(part)));
+					WriteBytes(target, MimeContext.CrLf);
 					WritePartAt(target, partIndex);
-					WriteBytes(target, MimeContext.t);
+					WriteBytes(target, MimeContext.CrLf);
 					WriteBytes(target, boundaryLine);
 				}
-				WriteBytes(target, ByteUtils.JN("--\r\n"));
+				WriteBytes(target, ByteUtils.ToBytes("--\r\n"));
 			}
 		}
 		
@@ -1107,13 +1107,13 @@ namespace ODataProvider
 						sourceData = rootPart.E;
 						if (v.b().Length > 0)
 						{
-							headerBytes = ByteUtils.Hf(this.GetPartContentType(), v.b());
-							path = ByteUtils.HS(sourceData, v.b());
+							headerBytes = ByteUtils.ToBytes(this.GetPartContentType(), v.b());
+							path = ByteUtils.ToText(sourceData, v.b());
 						}
 						else
 						{
-							headerBytes = ByteUtils.Jc(this.GetPartContentType());
-							path = ByteUtils.Jb(sourceData);
+							headerBytes = ByteUtils.ToBytes(this.GetPartContentType());
+							path = ByteUtils.ToAsciiText(sourceData);
 						}
 						input = new StreamWrapper(new FileReadStream(path));
 						// The source bytes are saved before ResetParts replaces the root, and then
@@ -1127,11 +1127,11 @@ namespace ODataProvider
 						sourceData = rootPart.E;
 						if (v.b().Length > 0)
 						{
-							headerBytes = ByteUtils.Hf(this.GetPartContentType(), v.b());
+							headerBytes = ByteUtils.ToBytes(this.GetPartContentType(), v.b());
 						}
 						else
 						{
-							headerBytes = ByteUtils.Jc(this.GetPartContentType());
+							headerBytes = ByteUtils.ToBytes(this.GetPartContentType());
 						}
 						input = new ByteArrayStream(rootPart.E);
 						ResetParts();
@@ -1143,11 +1143,11 @@ namespace ODataProvider
 						sourceData = rootPart.E;
 						if (v.b().Length > 0)
 						{
-							headerBytes = ByteUtils.Hf(this.GetPartContentType(), v.b());
+							headerBytes = ByteUtils.ToBytes(this.GetPartContentType(), v.b());
 						}
 						else
 						{
-							headerBytes = ByteUtils.Jc(this.GetPartContentType());
+							headerBytes = ByteUtils.ToBytes(this.GetPartContentType());
 						}
 						input = inputStream;
 						ResetParts();
@@ -1156,7 +1156,7 @@ namespace ODataProvider
 						break;
 					
 					case 3: 
-						output = new FileWriterStream(new FileWriteStream(ByteUtils.Jb(rootPart.E)));
+						output = new FileWriterStream(new FileWriteStream(ByteUtils.ToAsciiText(rootPart.E)));
 						Encode(output);
 						break;
 					

@@ -80,15 +80,15 @@ namespace ODataProvider{
 			}
 			if (!StringHelper.GD(connection.GetConnectionProperty("authscheme"))) {
 				string authScheme = connection.GetConnectionProperty("authscheme");
-				if (TextHelper.e(authScheme, "SHAREPOINTONLINE")) {
+				if (TextHelper.EqualsIgnoreCase(authScheme, "SHAREPOINTONLINE")) {
 					state.AI("authscheme", "NONE");
 					useSharePointOnline = true;
 				}
-				else if (TextHelper.e(authScheme, "SAPBUSINESSONE")) {
+				else if (TextHelper.EqualsIgnoreCase(authScheme, "SAPBUSINESSONE")) {
 					state.AI("authscheme", "NONE");
 					useSapBusinessOne = true;
 				}
-				else if (TextHelper.e(authScheme, "SAPBIPLATFORM")) {
+				else if (TextHelper.EqualsIgnoreCase(authScheme, "SAPBIPLATFORM")) {
 					state.AI("authscheme", "NONE");
 					useSapBiPlatform = true;
 				}
@@ -97,7 +97,7 @@ namespace ODataProvider{
 				}
 			}
 			if (!StringHelper.GD(connection.GetConnectionProperty("UseIdUrl"))) {
-				state.AI("useprimarykeys", "" + !StringHelper.sh(connection.GetConnectionProperty("UseIdUrl"), false));
+				state.AI("useprimarykeys", "" + !StringHelper.ToBool(connection.GetConnectionProperty("UseIdUrl"), false));
 			}
 			if (!StringHelper.GD(connection.GetConnectionProperty("KerbosSPN"))) {
 				state.AI("kerberosspn", connection.GetConnectionProperty("KerbosSPN"));
@@ -149,8 +149,8 @@ namespace ODataProvider{
 						throw LocalizedMessages.CreateError("Connection", "Invalid parameter. Use the syntax paramname=value.");
 					}
 					string param = oauthParams[i];
-					string pname = TextHelper.a(param, 0, oauthParams[i].IndexOf("="));
-					string pvalue = TextHelper.a(param, oauthParams[i].IndexOf("=") + 1, oauthParams[i].Length);
+					string pname = TextHelper.Substring(param, 0, oauthParams[i].IndexOf("="));
+					string pvalue = TextHelper.Substring(param, oauthParams[i].IndexOf("=") + 1, oauthParams[i].Length);
 					state.AI("OAuthParam:" + pname, pvalue);
 				}
 			}
@@ -184,7 +184,7 @@ namespace ODataProvider{
 			if (useSharePointOnline) {
 				string cookie = GetSharePointOnlineCookie(connection.GetConnectionProperty("User") == null ? "" : connection.GetConnectionProperty("User"), connection.GetConnectionProperty("Password") == null ? "" : connection.GetConnectionProperty("Password"), url, connection, state);
 				if (!StringHelper.GD(cookie) && cookie.IndexOf('=') > -1) {
-					ColumnProvider.m(state, TextHelper.a(cookie, 0, cookie.IndexOf('=')), TextHelper.a(cookie, cookie.IndexOf('=') + 1));
+					ColumnProvider.m(state, TextHelper.Substring(cookie, 0, cookie.IndexOf('=')), TextHelper.Substring(cookie, cookie.IndexOf('=') + 1));
 					state.AI("usesponlineauth", "true");
 				}
 			}
@@ -239,7 +239,7 @@ namespace ODataProvider{
 					logonUrl = uri.Scheme + "://" + uri.Host + ":" + uri.Port + "/biprws/logon/long";
 				}
 				catch (Exception ex) {
-					throw new CompileException("500", StringHelper.WL(ex));
+					throw new CompileException("500", StringHelper.GetMessage(ex));
 				}
 
 				state.AI("url", logonUrl);
@@ -249,8 +249,8 @@ namespace ODataProvider{
 				if (results != null && results.Length > 0) {
 					content = results[0].Dk("content");
 					if (!StringHelper.GD(content) && content.IndexOf("<attr name=\"auth\"") > -1) {
-						authType = TextHelper.a(content, content.IndexOf("<attr name=\"auth\""));
-						authType = TextHelper.a(authType, authType.IndexOf('>') + 1, authType.IndexOf("</"));
+						authType = TextHelper.Substring(content, content.IndexOf("<attr name=\"auth\""));
+						authType = TextHelper.Substring(authType, authType.IndexOf('>') + 1, authType.IndexOf("</"));
 					}
 				}
 
@@ -258,15 +258,15 @@ namespace ODataProvider{
 					String template = "<attrs xmlns=\"http://www.sap.com/rws/bip\">  <attr name=\"userName\" type=\"string\">{0}</attr>  <attr name=\"password\" type=\"string\">{1}</attr>  <attr name=\"auth\" type=\"string\">{2}</attr></attrs>";
 					String[] values = { connection.GetConnectionProperty("User"), connection.GetConnectionProperty("Password"), authType};
 
-					String postData = StringHelper.Uo(template, values);
+					String postData = StringHelper.Format(template, values);
 
 					state.AI("postdata", postData);
 					results = args.Ln(new HttpPostCommand(), state);
 					if (results != null && results.Length > 0) {
 						content = results[0].Dk("content");
 						if (!StringHelper.GD(content) && content.IndexOf("<attr name=\"LogonToken\"") > -1) {
-							string token = TextHelper.a(content, content.IndexOf("<attr name=\"LogonToken\""));
-							token = TextHelper.a(token, token.IndexOf(">") + 1, token.IndexOf("</"));
+							string token = TextHelper.Substring(content, content.IndexOf("<attr name=\"LogonToken\""));
+							token = TextHelper.Substring(token, token.IndexOf(">") + 1, token.IndexOf("</"));
 							connection.SetConnectionProperty("_persist_sapbotoken", token);
 						}
 					}
@@ -327,7 +327,7 @@ namespace ODataProvider{
 		public static int GetSessionTimeoutMinutes(SharePointConnection2 connection) {
 			int minutes = 24 * 60;
 
-			if (StringHelper.sN("SAPBUSINESSONE", connection.GetConnectionProperty("authscheme"))) {
+			if (StringHelper.EqualsIgnoreCase("SAPBUSINESSONE", connection.GetConnectionProperty("authscheme"))) {
 				minutes = 30;
 			}
 			return minutes;
@@ -358,9 +358,9 @@ namespace ODataProvider{
 		}
 
 		static bool ParseApplyTransformations(String value) {
-			if (StringHelper.sN(value, "All"))
+			if (StringHelper.EqualsIgnoreCase(value, "All"))
 				return true;
-			else if (StringHelper.sN(value, "Off"))
+			else if (StringHelper.EqualsIgnoreCase(value, "Off"))
 				return false;
 			else if (value.ToLower().Contains("aggregate"))
 				return true;
@@ -436,9 +436,9 @@ namespace ODataProvider{
 				if (columns[i].GetIsKey()) {
 					fromKeyType = columns[i].GetExtraInfo("other:internaldatatype");
 				}
-				else if (StringHelper.sh(columns[i].GetExtraInfo("other:isnavigation"), false) && StringHelper.sN(columns[i].GetExtraInfo("other:internalcolumnname"), navProperty)) {
+				else if (StringHelper.ToBool(columns[i].GetExtraInfo("other:isnavigation"), false) && StringHelper.EqualsIgnoreCase(columns[i].GetExtraInfo("other:internalcolumnname"), navProperty)) {
 					refTable = columns[i].GetExtraInfo("other:navgationreftable");
-					isCollection = StringHelper.sh(columns[i].GetExtraInfo("other:naviscollection"), false);
+					isCollection = StringHelper.ToBool(columns[i].GetExtraInfo("other:naviscollection"), false);
 				}
 			}
 

@@ -446,8 +446,8 @@ internal class OAuthClient
                 }
                 else
                 {
-                    firstName = TextHelper.a(first, 0, firstEquals);
-                    firstValue = TextHelper.a(first, firstEquals + 1);
+                    firstName = TextHelper.Substring(first, 0, firstEquals);
+                    firstValue = TextHelper.Substring(first, firstEquals + 1);
                 }
 
                 int secondEquals = second.IndexOf('=');
@@ -461,8 +461,8 @@ internal class OAuthClient
                 }
                 else
                 {
-                    secondName = TextHelper.a(second, 0, secondEquals);
-                    secondValue = TextHelper.a(second, secondEquals + 1);
+                    secondName = TextHelper.Substring(second, 0, secondEquals);
+                    secondValue = TextHelper.Substring(second, secondEquals + 1);
                 }
 
                 // The rewrite happens before any swap, so the normalized text is what moves.
@@ -536,7 +536,7 @@ internal class OAuthClient
         }
 
         index = index + 3;
-        string scheme = TextHelper.a(url, 0, index).ToLower();
+        string scheme = TextHelper.Substring(url, 0, index).ToLower();
         // Only http and https may be signed; any other scheme is rejected before anything is
         // encoded.
         skip = scheme.Equals("http://") || scheme.Equals("https://");
@@ -546,7 +546,7 @@ internal class OAuthClient
         }
 
         builder.vQ(Encode(scheme, oauthVersion));
-        url = TextHelper.a(url, index);
+        url = TextHelper.Substring(url, index);
         // The host ends at the first '/', or failing that at the first '?', or else at the end of
         // the string.
         index = url.IndexOf('/');
@@ -562,14 +562,14 @@ internal class OAuthClient
             index = url.Length;
         }
 
-        string host = TextHelper.a(url, 0, index).ToLower();
+        string host = TextHelper.Substring(url, 0, index).ToLower();
         skip = host.Length > 0;
         if (!skip)
         {
             throw OAuthMessages.CreateException("OAuthException", "Invalid URL.", new object[0]);
         }
 
-        url = index < url.Length ? TextHelper.a(url, index) : "";
+        url = index < url.Length ? TextHelper.Substring(url, index) : "";
         index = host.IndexOf(':');
         // A colon at position 0 is not taken as a port separator, so only a real "host:port" is
         // checked.
@@ -578,10 +578,10 @@ internal class OAuthClient
         {
             // The default port is dropped (80 for http, 443 for https) so that "host:443" and
             // "host" sign the same; any other port is kept.
-            skip = (!scheme.Equals("http://") || !TextHelper.a(host, index + 1).Equals("80")) && (!scheme.Equals("https://") || !TextHelper.a(host, index + 1).Equals("443"));
+            skip = (!scheme.Equals("http://") || !TextHelper.Substring(host, index + 1).Equals("80")) && (!scheme.Equals("https://") || !TextHelper.Substring(host, index + 1).Equals("443"));
             if (!skip)
             {
-                host = TextHelper.a(host, 0, index);
+                host = TextHelper.Substring(host, 0, index);
             }
         }
 
@@ -598,8 +598,8 @@ internal class OAuthClient
             }
             else
             {
-                builder.vQ(Encode(TextHelper.a(url, 0, index), oauthVersion));
-                query = TextHelper.a(url, index + 1);
+                builder.vQ(Encode(TextHelper.Substring(url, 0, index), oauthVersion));
+                query = TextHelper.Substring(url, index + 1);
             }
         }
 
@@ -675,7 +675,7 @@ internal class OAuthClient
         {
             // '+' from form encoding is rewritten as %20 so that a space signs the same whether it
             // came from the query or from a parameter.
-            normalized.vQ(StringHelper.jk((string)pairs.vS(position), "+", "%20"));
+            normalized.vQ(StringHelper.Replace((string)pairs.vS(position), "+", "%20"));
             skip = position == pairs.F() - 1;
             if (!skip)
             {
@@ -714,7 +714,7 @@ internal class OAuthClient
         string secret = TokenSecret();
         // '+' in the token secret is escaped before decoding so that it stays a literal plus and
         // does not turn into a space.
-        string encodedSecret = StringHelper.sd(StringHelper.GN(secret.Replace("+", "%2B")), true);
+        string encodedSecret = StringHelper.sd(StringHelper.UrlDecode(secret.Replace("+", "%2B")), true);
         bool skip = !(signatureMethod == 2);
         if (!skip)
         {
@@ -725,14 +725,14 @@ internal class OAuthClient
         {
             // For HMAC the base string must be built while the parameter list has no
             // oauth_signature yet; adding the signature first would put it into its own base.
-            byte[] baseBytes = StringHelper.WE(this.BuildSignatureBase(method, url));
+            byte[] baseBytes = StringHelper.ToUtf8Bytes(this.BuildSignatureBase(method, url));
             skip = !(signatureMethod == 0);
             if (!skip)
             {
-                byte[] key = StringHelper.WE(ClientSecret() + "&" + encodedSecret);
+                byte[] key = StringHelper.ToUtf8Bytes(ClientSecret() + "&" + encodedSecret);
                 try
                 {
-                    AddParameter("oauth_signature", StringHelper.bh(HmacSigner.ComputeHmac(System.Security.Cryptography.HashAlgorithm.Create("SHA1"), HmacSigner.NormalizeKey(System.Security.Cryptography.HashAlgorithm.Create("SHA1"), key), baseBytes)));
+                    AddParameter("oauth_signature", StringHelper.ToBase64(HmacSigner.ComputeHmac(System.Security.Cryptography.HashAlgorithm.Create("SHA1"), HmacSigner.NormalizeKey(System.Security.Cryptography.HashAlgorithm.Create("SHA1"), key), baseBytes)));
                 }
                 catch (System.Exception )
                 {
@@ -744,10 +744,10 @@ internal class OAuthClient
                 skip = !(signatureMethod == 3);
                 if (!skip)
                 {
-                    byte[] key = StringHelper.WE(ClientSecret() + "&" + encodedSecret);
+                    byte[] key = StringHelper.ToUtf8Bytes(ClientSecret() + "&" + encodedSecret);
                     try
                     {
-                        AddParameter("oauth_signature", StringHelper.bh(HmacSigner.ComputeHmac(System.Security.Cryptography.HashAlgorithm.Create("SHA-256"), HmacSigner.NormalizeKey(System.Security.Cryptography.HashAlgorithm.Create("SHA-256"), key), baseBytes)));
+                        AddParameter("oauth_signature", StringHelper.ToBase64(HmacSigner.ComputeHmac(System.Security.Cryptography.HashAlgorithm.Create("SHA-256"), HmacSigner.NormalizeKey(System.Security.Cryptography.HashAlgorithm.Create("SHA-256"), key), baseBytes)));
                     }
                     catch (System.Exception )
                     {
@@ -772,14 +772,14 @@ internal class OAuthClient
                             store.AddCertificate(PendingSignatureName());
                             store.SetStoreKindByName(PendingSignatureKey());
                             store.SetPassword(PendingSignatureValue());
-                            store.SetAlias(StringHelper.sB(SignedParameterNames(), "*"));
+                            store.SetAlias(StringHelper.IfEmpty(SignedParameterNames(), "*"));
                             store.CloseStore();
                             signature = store.GetCertificateData();
                         }
 
                         try
                         {
-                            AddParameter("oauth_signature", StringHelper.bh(signature));
+                            AddParameter("oauth_signature", StringHelper.ToBase64(signature));
                         }
                         catch (System.Exception )
                         {
@@ -824,7 +824,7 @@ internal class OAuthClient
             index++;
         }
 
-        string result = TextHelper.b(header, 0, header.X() - 1);
+        string result = TextHelper.Substring(header, 0, header.X() - 1);
         return result;
     }
 
@@ -906,7 +906,7 @@ internal class OAuthClient
                 string valueType = jsonCursor.W();
                 // JSON fields whose value is null are skipped, so they do not overwrite the token
                 // with an empty string.
-                skip = StringHelper.sN(valueType, "NULL");
+                skip = StringHelper.EqualsIgnoreCase(valueType, "NULL");
                 if (!skip)
                 {
                     string name = jsonCursor.G();
@@ -941,7 +941,7 @@ internal class OAuthClient
             }
             else
             {
-                response = StringHelper.GN(response);
+                response = StringHelper.UrlDecode(response);
                 EventQueue fields = new EventQueue();
                 SplitInto(response, "&", fields);
                 EventQueue pair = new EventQueue();
@@ -956,8 +956,8 @@ internal class OAuthClient
                     skip = field.IndexOf('=') <= 0 || !(field.IndexOf('=') < field.Length - 1);
                     if (!skip)
                     {
-                        string name = TextHelper.a(field, 0, field.IndexOf('='));
-                        string value = TextHelper.a(field, field.IndexOf('=') + 1);
+                        string name = TextHelper.Substring(field, 0, field.IndexOf('='));
+                        string value = TextHelper.Substring(field, field.IndexOf('=') + 1);
                         pair.Add((object)name);
                         pair.Add((object)value);
                     }
@@ -1316,7 +1316,7 @@ internal class OAuthClient
                 skip = body.X() <= 0;
                 if (!skip)
                 {
-                    handler.SetRequestBody(TextHelper.b(body, 0, body.X() - 1));
+                    handler.SetRequestBody(TextHelper.Substring(body, 0, body.X() - 1));
                 }
                 else
                 {
@@ -1568,7 +1568,7 @@ internal class OAuthClient
         CamlStringBuilder body = new CamlStringBuilder();
         // Values are form-encoded here, but the names of the extra parameters below are added as
         // given.
-        body.vQ("grant_type=password&username=" + StringHelper.GI(user) + "&password=" + StringHelper.GI(password) + (StringHelper.GD(scope) ? "" : "&scope=" + StringHelper.GI(scope)));
+        body.vQ("grant_type=password&username=" + StringHelper.UrlEncode(user) + "&password=" + StringHelper.UrlEncode(password) + (StringHelper.GD(scope) ? "" : "&scope=" + StringHelper.UrlEncode(scope)));
         bool skip = !useBasicAuth;
         if (!skip)
         {
@@ -1579,13 +1579,13 @@ internal class OAuthClient
             skip = StringHelper.GD(this.clientId);
             if (!skip)
             {
-                body.vQ("&client_id=").vQ(StringHelper.GI(this.clientId));
+                body.vQ("&client_id=").vQ(StringHelper.UrlEncode(this.clientId));
             }
 
             skip = StringHelper.GD(clientSecret);
             if (!skip)
             {
-                body.vQ("&client_secret=").vQ(StringHelper.GI(clientSecret));
+                body.vQ("&client_secret=").vQ(StringHelper.UrlEncode(clientSecret));
             }
         }
 
@@ -1593,7 +1593,7 @@ internal class OAuthClient
         for (keys = extraParameters.i(); keys.Dn(); )
         {
             string name = (string)keys.DS();
-            body.vQ("&" + name + "=" + StringHelper.GI((string)extraParameters.r(name)));
+            body.vQ("&" + name + "=" + StringHelper.UrlEncode((string)extraParameters.r(name)));
         }
 
         handler.SetRequestBody(body.ToString());
@@ -1667,7 +1667,7 @@ internal class OAuthClient
         }
         else
         {
-            result = StringHelper.GI(value);
+            result = StringHelper.UrlEncode(value);
         }
 
         return result;

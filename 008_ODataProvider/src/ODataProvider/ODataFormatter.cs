@@ -96,7 +96,7 @@ namespace ODataProvider
 			string entryBody =
 				(slash + "<entry xmlns:d=\"" + _namespace + (odataVersion >= 4 ? "/data" : "") + "\" xmlns:m=\"" + _namespace + "/metadata\"  xmlns=\"http://www.w3.org/2005/Atom\">\r\n" +
 					(!StringHelper.GD(entry) ? slash + "  <id>" + entry + "</id>\r\n" : "") +
-					(StringHelper.GD(resourceType) ? "" : slash + "  <category scheme=\"" + _namespace + "/scheme\" term=\"" + StringHelper.bW(resourceNamespace + "." + resourceType) + "\" />\r\n") +
+					(StringHelper.GD(resourceType) ? "" : slash + "  <category scheme=\"" + _namespace + "/scheme\" term=\"" + StringHelper.EscapeXml(resourceNamespace + "." + resourceType) + "\" />\r\n") +
 					(!StringHelper.GD(entryEditLink) ? entryEditLink + "\r\n" : "") +
 					slash + "  <content type=\"application/xml\">\r\n" +
 					slash + "    <m:properties>\r\n" +
@@ -161,11 +161,11 @@ namespace ODataProvider
 			if (!omitProps)
 			{
 				if ((odataVersion >= 4) && !StringHelper.GD(resourceType))
-					v = slash + "  \"@odata.type\": " + StringHelper.bx("#" + resourceNamespace + "." + resourceType);
+					v = slash + "  \"@odata.type\": " + StringHelper.QuoteJson("#" + resourceNamespace + "." + resourceType);
 				else
 				{
 					if ((odataVersion >= 3) && !StringHelper.GD(resourceType))
-						v = slash + "  \"odata.type\": " + StringHelper.bx(resourceNamespace + "." + resourceType);
+						v = slash + "  \"odata.type\": " + StringHelper.QuoteJson(resourceNamespace + "." + resourceType);
 				}
 			}
 
@@ -173,7 +173,7 @@ namespace ODataProvider
 
 			if (!StringHelper.GD(entry))
 			{
-				props.vQ((props.X() > 0 ? "," : "") + "\r\n" + slash + "  \"@odata.id\": " + StringHelper.bx(entry));
+				props.vQ((props.X() > 0 ? "," : "") + "\r\n" + slash + "  \"@odata.id\": " + StringHelper.QuoteJson(entry));
 			}
 
 			KeyEnumerator itr = properties.b();
@@ -198,7 +198,7 @@ namespace ODataProvider
 			CamlStringBuilder ret = new CamlStringBuilder();
 			if (odataProperty.NavigationTargets != null && odataProperty.NavigationTargets.q() > 0)
 			{
-				ret.vQ(spaces + StringHelper.bx(odataProperty.InternalColumnName) + ": {\r\n");
+				ret.vQ(spaces + StringHelper.QuoteJson(odataProperty.InternalColumnName) + ": {\r\n");
 
 				KeyEnumerator itr = odataProperty.NavigationTargets.b();
 				for (int i = 0; itr.Dn(); i++)
@@ -213,7 +213,7 @@ namespace ODataProvider
 			}
 			else if ((odataProperty.IsCollection == true) || odataProperty.InternalDataType.StartsWith("#Collection("))
 			{
-				ret.vQ(spaces + StringHelper.bx(odataProperty.InternalColumnName) + ": ");
+				ret.vQ(spaces + StringHelper.QuoteJson(odataProperty.InternalColumnName) + ": ");
 				ret.vQ(odataProperty.Caption);
 			}
 			else
@@ -235,11 +235,11 @@ namespace ODataProvider
 			CamlStringBuilder ret = new CamlStringBuilder();
 
 			if (odataProperty.Caption == null || odataProperty.Caption.Equals(""))
-				ret.vQ(spaces + StringHelper.bx(odataProperty.InternalColumnName) + ": null");
+				ret.vQ(spaces + StringHelper.QuoteJson(odataProperty.InternalColumnName) + ": null");
 			else if ((odataProperty.InternalDataType.StartsWith("Collection(") || odataProperty.InternalDataType.StartsWith("#Collection(")))
 			{
 				string elementType = odataProperty.InternalDataType;
-				elementType = TextHelper.a(elementType, elementType.IndexOf('(') + 1, elementType.IndexOf(')'));
+				elementType = TextHelper.Substring(elementType, elementType.IndexOf('(') + 1, elementType.IndexOf(')'));
 
 				ColumnMetadata odataArrayProperty = new ColumnMetadata();
 				odataArrayProperty.InternalDataType = elementType;
@@ -252,7 +252,7 @@ namespace ODataProvider
 					tmpCombined.vQ((tmpCombined.X() > 0 ? "," : "") + FormatLiteralValue(odataArrayProperty, spaces, dateFormat, dateTimeFormat, dateTimeOffsetFormat, false, customDateTimeFormat, odataVersion));
 				}
 
-				ret.vQ(indent ? (spaces + StringHelper.bx(odataProperty.InternalColumnName) + ": ") : "");
+				ret.vQ(indent ? (spaces + StringHelper.QuoteJson(odataProperty.InternalColumnName) + ": ") : "");
 				ret.vQ(tmpCombined.X() == 0 ? "null" : "[" + tmpCombined.ToString() + "]");
 			}
 			else if (!((StringHelper.GD(odataProperty.Caption) || odataProperty.InternalDataType.StartsWith("Edm.")) && (
@@ -275,12 +275,12 @@ namespace ODataProvider
 				if (!isnotstringmember && StringHelper.GD(odataProperty.Caption))
 					odataProperty.Caption = "null";
 
-				ret.vQ((indent ? (spaces + StringHelper.bx(odataProperty.InternalColumnName) + ": ") : "") + StringHelper.sx(odataProperty.Caption, isnotstringmember));
+				ret.vQ((indent ? (spaces + StringHelper.QuoteJson(odataProperty.InternalColumnName) + ": ") : "") + StringHelper.sx(odataProperty.Caption, isnotstringmember));
 			}
 			else if (odataProperty.InternalDataType.Equals("Edm.Boolean"))
-				ret.vQ((indent ? (spaces + StringHelper.bx(odataProperty.InternalColumnName) + ": ") : "") + StringHelper.sx(odataProperty.Caption.ToLower(), true));
+				ret.vQ((indent ? (spaces + StringHelper.QuoteJson(odataProperty.InternalColumnName) + ": ") : "") + StringHelper.sx(odataProperty.Caption.ToLower(), true));
 			else if (odataProperty.InternalDataType.Equals("Edm.Date") || odataProperty.InternalDataType.Equals("Edm.DateTime") || odataProperty.InternalDataType.Equals("Edm.DateTimeOffset") || odataProperty.InternalDataType.Equals("Edm.Time") || odataProperty.InternalDataType.Equals("Edm.TimeOfDay"))
-				ret.vQ((indent ? (spaces + StringHelper.bx(odataProperty.InternalColumnName) + ": ") : "") + StringHelper.bx(FormatDateValue(odataProperty.Caption, odataProperty.InternalDataType, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateTimeFormat)));
+				ret.vQ((indent ? (spaces + StringHelper.QuoteJson(odataProperty.InternalColumnName) + ": ") : "") + StringHelper.QuoteJson(FormatDateValue(odataProperty.Caption, odataProperty.InternalDataType, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateTimeFormat)));
 			else
 				throw LocalizedMessages.CreateError("ADO Core", "The type {0} is not a recognized type. Available types are listed on http://docs.oasis-open.org/odata/odata/v4.0/errata02/os/complete/part3-csdl/odata-v4.0-errata02-os-part3-csdl-complete.html#_Toc406397943", new object[] { odataProperty.InternalDataType });
 
@@ -301,7 +301,7 @@ namespace ODataProvider
 			else if ((odataProperty.InternalDataType.StartsWith("Collection(") || odataProperty.InternalDataType.StartsWith("#Collection(")))
 			{
 				string elementType = odataProperty.InternalDataType;
-				elementType = TextHelper.a(elementType, elementType.IndexOf('(') + 1, elementType.IndexOf(')'));
+				elementType = TextHelper.Substring(elementType, elementType.IndexOf('(') + 1, elementType.IndexOf(')'));
 
 				ColumnMetadata odataArrayProperty = new ColumnMetadata();
 				odataArrayProperty.InternalDataType = elementType;
@@ -334,12 +334,12 @@ namespace ODataProvider
 				!odataProperty.InternalDataType.Equals("Edm.Byte")
 			)))
 			{
-				ret = spaces + "<d:" + odataProperty.InternalColumnName + " m:type=\"" + (odataProperty.InternalDataType.StartsWith("Edm") ? "" : "#") + odataProperty.InternalDataType + "\">" + StringHelper.bW(odataProperty.Caption) + "</d:" + odataProperty.InternalColumnName + ">\r\n";
+				ret = spaces + "<d:" + odataProperty.InternalColumnName + " m:type=\"" + (odataProperty.InternalDataType.StartsWith("Edm") ? "" : "#") + odataProperty.InternalDataType + "\">" + StringHelper.EscapeXml(odataProperty.Caption) + "</d:" + odataProperty.InternalColumnName + ">\r\n";
 			}
 			else if (odataProperty.InternalDataType.Equals("Edm.Boolean"))
-				ret = spaces + "<d:" + odataProperty.InternalColumnName + " m:type=\"Edm.Boolean\">" + StringHelper.bW(odataProperty.Caption.ToLower()) + "</d:" + odataProperty.InternalColumnName + ">\r\n";
+				ret = spaces + "<d:" + odataProperty.InternalColumnName + " m:type=\"Edm.Boolean\">" + StringHelper.EscapeXml(odataProperty.Caption.ToLower()) + "</d:" + odataProperty.InternalColumnName + ">\r\n";
 			else if (odataProperty.InternalDataType.Equals("Edm.Date") || odataProperty.InternalDataType.Equals("Edm.DateTime") || odataProperty.InternalDataType.Equals("Edm.DateTimeOffset") || odataProperty.InternalDataType.Equals("Edm.Time") || odataProperty.InternalDataType.Equals("Edm.TimeOfDay"))
-				ret = spaces + "<d:" + odataProperty.InternalColumnName + " m:type=\"" + odataProperty.InternalDataType + "\">" + StringHelper.bW(FormatDateValue(odataProperty.Caption, odataProperty.InternalDataType, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateTimeFormat)) + "</d:" + odataProperty.InternalColumnName + ">\r\n";
+				ret = spaces + "<d:" + odataProperty.InternalColumnName + " m:type=\"" + odataProperty.InternalDataType + "\">" + StringHelper.EscapeXml(FormatDateValue(odataProperty.Caption, odataProperty.InternalDataType, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateTimeFormat)) + "</d:" + odataProperty.InternalColumnName + ">\r\n";
 			else
 				throw LocalizedMessages.CreateError("ADO Core", "The type {0} is not a recognized type. Available types are listed on http://docs.oasis-open.org/odata/odata/v4.0/errata02/os/complete/part3-csdl/odata-v4.0-errata02-os-part3-csdl-complete.html#_Toc406397943", new object[] { odataProperty.InternalDataType });
 
@@ -359,7 +359,7 @@ namespace ODataProvider
 		public static string FormatLiteralCore(string type, string value, double odataVersion, string paramPrefix, bool useUTC, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, string customDateTimeFormat, bool encodeValue, bool isKey)
 		{
 			type = type.ToLower();
-			if (type.IndexOf("edm.") > 0) type = TextHelper.a(type, type.IndexOf("edm."));
+			if (type.IndexOf("edm.") > 0) type = TextHelper.Substring(type, type.IndexOf("edm."));
 			if ((type.Equals("edm.datetime") || type.Equals("edm.date") || type.Equals("edm.datetimeoffset")) && !StringHelper.GD(value) && value.Length <= 10 && value.IndexOf(':') == -1)
 				isKey = true;
 
@@ -390,7 +390,7 @@ namespace ODataProvider
 					value = "duration'" + value + "'";
 				else if (type.EndsWith("edm.boolean"))
 				{
-					bool _result = StringHelper.sh(value, false);
+					bool _result = StringHelper.ToBool(value, false);
 					if (_result)
 						value = "true";
 					else
@@ -399,7 +399,7 @@ namespace ODataProvider
 				else if (type.Equals("edm.string"))
 				{
 					value = value.Replace("'", "''");
-					value = "'" + (encodeValue ? StringHelper.GI(value) : value) + "'";
+					value = "'" + (encodeValue ? StringHelper.UrlEncode(value) : value) + "'";
 				}
 
 
@@ -438,21 +438,21 @@ namespace ODataProvider
 				else if (type.Equals("edm.single") || type.Equals("edm.float"))
 					value = value + "f";
 				else if (type.Equals("edm.binary"))
-					value = "binary'" + (encodeValue ? StringHelper.GI(value) : value) + "'";
+					value = "binary'" + (encodeValue ? StringHelper.UrlEncode(value) : value) + "'";
 				else if (type.EndsWith("edm.boolean"))
 				{
-					bool _result = StringHelper.sh(value, false);
+					bool _result = StringHelper.ToBool(value, false);
 					if (_result)
 						value = "true";
 					else
 						value = "false";
 				}
 				else if (type.StartsWith("edm.geography"))
-					value = "geography'" + (encodeValue ? StringHelper.GI(value) : value) + "'";
+					value = "geography'" + (encodeValue ? StringHelper.UrlEncode(value) : value) + "'";
 				else if (type.Equals("edm.string"))
 				{
 					value = value.Replace("'", "''");
-					value = "'" + (encodeValue ? StringHelper.GI(value) : value) + "'";
+					value = "'" + (encodeValue ? StringHelper.UrlEncode(value) : value) + "'";
 				}
 			}
 			return value;
@@ -461,20 +461,20 @@ namespace ODataProvider
 		public static string ParseLiteral(string type, string value, double odataVersion, string paramPrefix)
 		{
 			type = type.ToLower();
-			if (type.IndexOf("edm.") > 0) type = TextHelper.a(type, type.IndexOf("edm."));
+			if (type.IndexOf("edm.") > 0) type = TextHelper.Substring(type, type.IndexOf("edm."));
 
 			if (value == null)
 				value = "null";
 
 			if (!StringHelper.GD(paramPrefix) && value.StartsWith(paramPrefix + "'"))
-				value = TextHelper.a(value, value.IndexOf(paramPrefix) + paramPrefix.Length + 1, value.Length - 1);
+				value = TextHelper.Substring(value, value.IndexOf(paramPrefix) + paramPrefix.Length + 1, value.Length - 1);
 			else if (odataVersion >= 4)
 			{
 				if ((type.Equals("edm.binary") && value.IndexOf("binary'") == 0) ||
 					(type.Equals("edm.duration") && value.IndexOf("duration'") == 0) ||
 					(type.Equals("edm.string") && value.IndexOf("'") == 0))
 				{
-					value = TextHelper.a(value, value.IndexOf("'") + 1, value.Length - 1);
+					value = TextHelper.Substring(value, value.IndexOf("'") + 1, value.Length - 1);
 				}
 			}
 			else
@@ -488,7 +488,7 @@ namespace ODataProvider
 					(type.Equals("edm.string") && value.IndexOf("'") == 0)
 				)
 				{
-					value = TextHelper.a(value, value.IndexOf("'") + 1, value.Length - 1);
+					value = TextHelper.Substring(value, value.IndexOf("'") + 1, value.Length - 1);
 				}
 				else if ((type.Equals("edm.int64") && value.EndsWith("l")) ||
 					(type.Equals("edm.decimal") && value.EndsWith("m")) ||
@@ -497,11 +497,11 @@ namespace ODataProvider
 					(type.Equals("edm.float") && value.EndsWith("f"))
 				)
 				{
-					value = TextHelper.a(value, 0, value.Length - 1);
+					value = TextHelper.Substring(value, 0, value.Length - 1);
 				}
 			}
 
-			value = StringHelper.GN(value);
+			value = StringHelper.UrlDecode(value);
 
 			return value;
 		}

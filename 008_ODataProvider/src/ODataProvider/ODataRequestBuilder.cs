@@ -316,11 +316,11 @@ namespace ODataProvider {
 									flag = this.SortBinds;
 									if ( !flag )
 									{
-										builder.vQ(((builder.X() > 1) ? "," : "") + "").vQ(StringHelper.GI(name) + "=" + literal);
+										builder.vQ(((builder.X() > 1) ? "," : "") + "").vQ(StringHelper.UrlEncode(name) + "=" + literal);
 									}
 									else
 									{
-										sorted[sortedCount++] = StringHelper.GI(name) + "=" + literal;
+										sorted[sortedCount++] = StringHelper.UrlEncode(name) + "=" + literal;
 									}
 								}
 								else
@@ -352,7 +352,7 @@ namespace ODataProvider {
 						ColumnInfo[] tableColumns = ColumnProvider.W(this.Context, table.GetCatalogName(), table.GetSchemaName(), table.GetTableName());
 						for ( int index = 0;  (index < tableColumns.Length); index++ ) {
 							ColumnInfo column = tableColumns[index];
-							bool isKey = StringHelper.sh(column.GetExtraInfo("other:internalkey"), false);
+							bool isKey = StringHelper.ToBool(column.GetExtraInfo("other:internalkey"), false);
 							flag = !isKey;
 							if ( !flag )
 							{
@@ -366,7 +366,7 @@ namespace ODataProvider {
 						}
 						for ( int index = 0;  (index < tableColumns.Length); index++ ) {
 							ColumnInfo column = tableColumns[index];
-							bool isKey = StringHelper.sh(column.GetExtraInfo("other:internalkey"), false);
+							bool isKey = StringHelper.ToBool(column.GetExtraInfo("other:internalkey"), false);
 							string name = column.GetExtraInfo("other:internalcolumnname");
 							flag = !StringHelper.GD(name);
 							if ( !flag )
@@ -406,7 +406,7 @@ namespace ODataProvider {
 								flag = keyCount <= 1;
 								if ( !flag )
 								{
-									builder.vQ(StringHelper.GI(name) + "=" + literal);
+									builder.vQ(StringHelper.UrlEncode(name) + "=" + literal);
 								}
 								else
 								{
@@ -430,7 +430,7 @@ namespace ODataProvider {
 			bool flag = StringHelper.GD(id) || !id.ToLower().StartsWith("http") || !(id.IndexOf('(') > -1);
 			if ( !flag )
 			{
-				string keyText = TextHelper.a(id, id.IndexOf('(') + 1, id.Length - 1);
+				string keyText = TextHelper.Substring(id, id.IndexOf('(') + 1, id.Length - 1);
 				string[] keyParts = StringHelper.jC(keyText, true, ',');
 				flag = keyParts.Length != 1 || !(keyParts[0].IndexOf('=') == -1);
 				if ( !flag )
@@ -447,7 +447,7 @@ namespace ODataProvider {
 							}
 							string enumPrefix = this.GetEnumTypePrefix(dataType, columns.e(index));
 							string keyValue = ODataFormatter.ParseLiteral(dataType, keyParts[0], this.GetODataVersionNumber(), enumPrefix);
-							args.LD(StringHelper.Gz(columns.i(index)), keyValue);
+							args.LD(StringHelper.DecodeXmlName(columns.i(index)), keyValue);
 							break;
 						}
 					}
@@ -460,8 +460,8 @@ namespace ODataProvider {
 						flag = part.IndexOf('=') <= -1;
 						if ( !flag )
 						{
-							string keyName = TextHelper.a(part, 0, part.IndexOf('='));
-							string keyValue = TextHelper.a(part, part.IndexOf('=') + 1, part.Length);
+							string keyName = TextHelper.Substring(part, 0, part.IndexOf('='));
+							string keyValue = TextHelper.Substring(part, part.IndexOf('=') + 1, part.Length);
 							ColumnInfo column = null;
 							flag = !columns.e(keyName);
 							if ( !flag )
@@ -486,7 +486,7 @@ namespace ODataProvider {
 								string dataType = column.GetExtraInfo("other:internaldatatype");
 								string enumPrefix = this.GetEnumTypePrefix(dataType, column);
 								keyValue = ODataFormatter.ParseLiteral(dataType, keyValue, this.GetODataVersionNumber(), enumPrefix);
-								args.LD(StringHelper.Gz(column.GetColumnName()), keyValue);
+								args.LD(StringHelper.DecodeXmlName(column.GetColumnName()), keyValue);
 							}
 						}
 					}
@@ -500,10 +500,10 @@ namespace ODataProvider {
 			bool flag = dataType.IndexOf(".Edm.") <= 0;
 			if ( !flag )
 			{
-				flag = !StringHelper.sh(column.GetExtraInfo("other:isenumeration"), false);
+				flag = !StringHelper.ToBool(column.GetExtraInfo("other:isenumeration"), false);
 				if ( !flag )
 				{
-					prefix = TextHelper.a(dataType, 0, dataType.IndexOf(".Edm."));
+					prefix = TextHelper.Substring(dataType, 0, dataType.IndexOf(".Edm."));
 				}
 			}
 			return prefix;
@@ -581,7 +581,7 @@ namespace ODataProvider {
 								flag = !name.StartsWith(candidate);
 								if ( !flag )
 								{
-									values.s(TextHelper.a(name, candidate.Length), values.r(name));
+									values.s(TextHelper.Substring(name, candidate.Length), values.r(name));
 									break;
 								}
 							}
@@ -598,7 +598,7 @@ namespace ODataProvider {
 								flag = !name.StartsWith(candidate);
 								if ( !flag )
 								{
-									values.s(TextHelper.a(name, candidate.Length), values.r(name));
+									values.s(TextHelper.Substring(name, candidate.Length), values.r(name));
 									break;
 								}
 							}
@@ -664,7 +664,7 @@ namespace ODataProvider {
 			for ( int responseIndex = 0;  (responseIndex < response.DM(nameKey)); responseIndex++ ) {
 				string responseValue = response.AC(valueKey, responseIndex);
 				for ( int headerIndex = 0;  (headerIndex < request.DM(headerNameKey)); headerIndex++ ) {
-					flag = !StringHelper.sN(responseValue, request.AC(headerNameKey, headerIndex));
+					flag = !StringHelper.EqualsIgnoreCase(responseValue, request.AC(headerNameKey, headerIndex));
 					if ( !flag )
 					{
 						string headerValue = request.AC(headerValueKey, headerIndex);
@@ -674,7 +674,7 @@ namespace ODataProvider {
 							query.vQ(((query.X() > 0) ? "&" : "") + "");
 							query.vQ(response.AC(nameKey, responseIndex));
 							query.vQ("=");
-							query.vQ(StringHelper.GI(headerValue));
+							query.vQ(StringHelper.UrlEncode(headerValue));
 						}
 						else
 						{
@@ -691,7 +691,7 @@ namespace ODataProvider {
 				flag = !url.Contains(response.AC(nameKey, 0));
 				if ( !flag )
 				{
-					url = TextHelper.a(url, 0, url.IndexOf(response.AC(nameKey, 0)));
+					url = TextHelper.Substring(url, 0, url.IndexOf(response.AC(nameKey, 0)));
 				}
 				flag = url.EndsWith("?") || url.EndsWith("&");
 				if ( !flag )
@@ -772,7 +772,7 @@ namespace ODataProvider {
 					if (flag == false)
 						continue;
 					ColumnInfo info = columns.h(sqlColumn.GetColumnName());
-					flag = !StringHelper.sh(info.GetExtraInfo("other:isnavigation"), false) && StringHelper.GD(info.GetExtraInfo("other:navigationentityset"));
+					flag = !StringHelper.ToBool(info.GetExtraInfo("other:isnavigation"), false) && StringHelper.GD(info.GetExtraInfo("other:navigationentityset"));
 					if (flag)
 						continue;
 					flag = StringHelper.GD(sqlColumn.GetValueExpr().Evaluate().GetValueAsString("", this.Connection.GetSecondaryCache().O()));
@@ -922,7 +922,7 @@ namespace ODataProvider {
 					}
 					else
 					{
-						group = new ODataRequestBuilder.NavigationGroup(entitySets[position], navProperties[position], StringHelper.sh(collectionFlags[position], false));
+						group = new ODataRequestBuilder.NavigationGroup(entitySets[position], navProperties[position], StringHelper.ToBool(collectionFlags[position], false));
 						group.Items.Add(column);
 						groups.O(navProperties[position], group);
 					}
@@ -961,7 +961,7 @@ namespace ODataProvider {
 			if ( !flag )
 			{
 				CamlStringBuilder reference = new CamlStringBuilder();
-				reference.vQ(baseUrl + "/" + StringHelper.GI(entitySet) + "(");
+				reference.vQ(baseUrl + "/" + StringHelper.UrlEncode(entitySet) + "(");
 				BuilderState[] rows = new[]{this.Context.Qo()};
 				bool first = true;
 				ColumnEnumerator<ColumnMetadata> enumerator = items.b();
@@ -970,7 +970,7 @@ namespace ODataProvider {
 					while ( enumerator.MoveNext() )
 					{
 						ColumnMetadata item = enumerator.Current;
-						reference.vQ((!first ? "," : "") + "" + ((items.G() > 1) ? StringHelper.GI(item.InternalColumnName) + "=" : "") + ODataFormatter.FormatUrlLiteral(item.InternalDataType, item.Caption, version, "", false));
+						reference.vQ((!first ? "," : "") + "" + ((items.G() > 1) ? StringHelper.UrlEncode(item.InternalColumnName) + "=" : "") + ODataFormatter.FormatUrlLiteral(item.InternalDataType, item.Caption, version, "", false));
 						first = false;
 					}
 				}
@@ -1024,20 +1024,20 @@ namespace ODataProvider {
 						flag = dataType.IndexOf("Edm.") == 0 || !(internalName.IndexOf(".") > 0);
 						if ( !flag )
 						{
-							string typePrefix = TextHelper.a(dataType, 0, dataType.IndexOf("Edm."));
+							string typePrefix = TextHelper.Substring(dataType, 0, dataType.IndexOf("Edm."));
 							ColumnMetadata parent = new ColumnMetadata();
 							parent.NavigationTargets = new StringDictionary<string, ColumnMetadata>();
 							flag = !internalName.StartsWith(typePrefix);
 							if ( !flag )
 							{
-								string remainder = TextHelper.a(internalName, typePrefix.Length);
-								column.InternalColumnName = TextHelper.a(remainder, remainder.IndexOf(".") + 1);
-								parent.Name = TextHelper.a(remainder, 0, remainder.IndexOf("."));
+								string remainder = TextHelper.Substring(internalName, typePrefix.Length);
+								column.InternalColumnName = TextHelper.Substring(remainder, remainder.IndexOf(".") + 1);
+								parent.Name = TextHelper.Substring(remainder, 0, remainder.IndexOf("."));
 							}
 							else
 							{
-								column.InternalColumnName = TextHelper.a(internalName, internalName.IndexOf(".") + 1);
-								parent.Name = TextHelper.a(internalName, 0, internalName.IndexOf("."));
+								column.InternalColumnName = TextHelper.Substring(internalName, internalName.IndexOf(".") + 1);
+								parent.Name = TextHelper.Substring(internalName, 0, internalName.IndexOf("."));
 							}
 							flag = !result.ContainsKey(parent.InternalColumnName);
 							if ( !flag )
@@ -1047,7 +1047,7 @@ namespace ODataProvider {
 							}
 							else
 							{
-								parent.InternalDataType = TextHelper.a(dataType, 0, dataType.IndexOf("Edm.") - 1);
+								parent.InternalDataType = TextHelper.Substring(dataType, 0, dataType.IndexOf("Edm.") - 1);
 								parent.NavigationTargets.O(column.InternalColumnName, column);
 								result.O(parent.InternalColumnName, parent);
 							}
@@ -1058,7 +1058,7 @@ namespace ODataProvider {
 							if ( !flag )
 							{
 								column.InternalColumnName = internalName;
-								column.InternalDataType = TextHelper.a(dataType, 0, dataType.IndexOf(".Edm."));
+								column.InternalDataType = TextHelper.Substring(dataType, 0, dataType.IndexOf(".Edm."));
 								result.O(column.InternalColumnName, column);
 							}
 							else
@@ -1096,7 +1096,7 @@ namespace ODataProvider {
 					flag = StringHelper.GD(info.GetExtraInfo("other:iscollection"));
 					if ( !flag )
 					{
-						column.IsCollection = StringHelper.sh(info.GetExtraInfo("other:iscollection"), false);
+						column.IsCollection = StringHelper.ToBool(info.GetExtraInfo("other:iscollection"), false);
 					}
 					column.IsKey = info.GetIsKey();
 					flag = !column.IsKey;
@@ -1104,7 +1104,7 @@ namespace ODataProvider {
 					{
 						keys.O(column.InternalColumnName, column.Name);
 					}
-					column.IsNavigation = StringHelper.sh(info.GetExtraInfo("other:isnavigation"), false);
+					column.IsNavigation = StringHelper.ToBool(info.GetExtraInfo("other:isnavigation"), false);
 					flag = !column.IsNavigation && (StringHelper.GD(info.GetExtraInfo("other:navproperty")) || !this.BindOnNavigations);
 					if ( !flag )
 					{
@@ -1139,7 +1139,7 @@ namespace ODataProvider {
 			}
 			string[] collectionFlags = flags;
 			for ( int index = 0;  (index < entitySets.Length); index++ ) {
-				string link = this.SerializeNavigationLink(entitySets[index], this.Context, rows, navProperties[index], StringHelper.sh(collectionFlags[index], false), contentType, indent, baseIndent);
+				string link = this.SerializeNavigationLink(entitySets[index], this.Context, rows, navProperties[index], StringHelper.ToBool(collectionFlags[index], false), contentType, indent, baseIndent);
 				flag = builder.X() <= 0 || !contentType.ToLower().Contains("json");
 				if ( !flag )
 				{
@@ -1336,7 +1336,7 @@ namespace ODataProvider {
 			{
 				string tableFormat = table.GetExtraInfo("other:ContentType");
 				string dataFormat = this.Connection.GetConnectionProperty("DataFormat");
-				flag = (StringHelper.GD(tableFormat) || !TextHelper.e(tableFormat, "JSON")) && (StringHelper.GD(dataFormat) || !TextHelper.e(dataFormat, "JSON"));
+				flag = (StringHelper.GD(tableFormat) || !TextHelper.EqualsIgnoreCase(tableFormat, "JSON")) && (StringHelper.GD(dataFormat) || !TextHelper.EqualsIgnoreCase(dataFormat, "JSON"));
 				if ( !flag )
 				{
 					contentType = "application/json";
@@ -1369,10 +1369,10 @@ namespace ODataProvider {
 					flag = !href.EndsWith("/");
 					if ( !flag )
 					{
-						href = TextHelper.a(href, 0, href.Length - 1);
+						href = TextHelper.Substring(href, 0, href.Length - 1);
 					}
-					this.RequestData.AI("url", TextHelper.a(href, 0, href.LastIndexOf("/")));
-					entitySet = TextHelper.a(href, href.LastIndexOf("/") + 1);
+					this.RequestData.AI("url", TextHelper.Substring(href, 0, href.LastIndexOf("/")));
+					entitySet = TextHelper.Substring(href, href.LastIndexOf("/") + 1);
 				}
 			}
 			flag = !StringHelper.GD(entitySet);
@@ -1473,7 +1473,7 @@ namespace ODataProvider {
 				flag = !(value.GetOriginalValue() is SourceStream);
 				if ( !flag )
 				{
-					text = StringHelper.bh(((SourceStream)value.GetOriginalValue()).a());
+					text = StringHelper.ToBase64(((SourceStream)value.GetOriginalValue()).a());
 				}
 				else
 				{
@@ -1492,7 +1492,7 @@ namespace ODataProvider {
 				dataType = ODataRequestBuilder.GetDataTypeName(column.GetDataType());
 			}
 			string internalName = column.GetExtraInfo("other:internalcolumnname");
-			bool isCollection = StringHelper.sh(column.GetExtraInfo("other:iscollection"), false);
+			bool isCollection = StringHelper.ToBool(column.GetExtraInfo("other:iscollection"), false);
 			flag = !isCollection;
 			if ( !flag )
 			{
@@ -1518,7 +1518,7 @@ namespace ODataProvider {
 						return;
 					}
 				}
-				flag = StringHelper.sh(column.GetExtraInfo("other:isnavigation"), false) || this.OnlyBindOnNavigations && !StringHelper.GD(column.GetExtraInfo("other:navigationentityset"));
+				flag = StringHelper.ToBool(column.GetExtraInfo("other:isnavigation"), false) || this.OnlyBindOnNavigations && !StringHelper.GD(column.GetExtraInfo("other:navigationentityset"));
 				if ( !flag )
 				{
 					this.RequestData.AI("propertyname#", internalName);
@@ -1542,16 +1542,16 @@ namespace ODataProvider {
 			for ( int index = 0;  (index < list.Length); index++ ) {
 				ColumnInfo column = list[index];
 				string name = column.GetExtraInfo("other:internalcolumnname");
-				flag = StringHelper.GD(name) || name.IndexOf("EvdeFen.") == 0 || StringHelper.sh(column.GetExtraInfo("other:isnavigation"), false);
+				flag = StringHelper.GD(name) || name.IndexOf("EvdeFen.") == 0 || StringHelper.ToBool(column.GetExtraInfo("other:isnavigation"), false);
 				if ( !flag )
 				{
 					name = name.Replace(".", "_");
 					name = name.Replace("/", "_");
-					flag = StringHelper.sN(name, column.GetColumnName());
+					flag = StringHelper.EqualsIgnoreCase(name, column.GetColumnName());
 					if ( !flag )
 					{
 						name = name.ToLower();
-						flag = skipEtag || !this.UseETags || name.IndexOf("etag") != 0 || name.Length != 4 && !StringHelper.WO(TextHelper.a(name, 4));
+						flag = skipEtag || !this.UseETags || name.IndexOf("etag") != 0 || name.Length != 4 && !StringHelper.WO(TextHelper.Substring(name, 4));
 						if ( !flag )
 						{
 							continue;
@@ -1600,7 +1600,7 @@ namespace ODataProvider {
 			bool flag = text.Length <= 127;
 			if ( !flag )
 			{
-				result = TextHelper.a(text, 0, 127);
+				result = TextHelper.Substring(text, 0, 127);
 			}
 			else
 			{
@@ -1616,7 +1616,7 @@ namespace ODataProvider {
 			{
 				return false;
 			}
-			bool supportsExpand = StringHelper.sh(connection.GetConnectionProperty("SupportsExpand"), true);
+			bool supportsExpand = StringHelper.ToBool(connection.GetConnectionProperty("SupportsExpand"), true);
 			bool missing = false;
 			ColumnInfo[] list = columns;
 			for ( int index = 0;  (index < list.Length); index++ ) {
@@ -1658,7 +1658,7 @@ namespace ODataProvider {
 				flag = name.IndexOf(cache.ServiceVersion + ".") <= -1;
 				if ( !flag )
 				{
-					string shortName = TextHelper.a(name, cache.ServiceVersion.Length + 1);
+					string shortName = TextHelper.Substring(name, cache.ServiceVersion.Length + 1);
 					flag = !cache.Entities.ContainsKey(cache.Namespace + "." + shortName);
 					if ( !flag )
 					{
@@ -1670,7 +1670,7 @@ namespace ODataProvider {
 					flag = name.IndexOf(cache.Namespace + ".") <= -1;
 					if ( !flag )
 					{
-						string shortName = TextHelper.a(name, cache.Namespace.Length + 1);
+						string shortName = TextHelper.Substring(name, cache.Namespace.Length + 1);
 						flag = !cache.Entities.ContainsKey(cache.ServiceVersion + "." + shortName);
 						if ( !flag )
 						{
@@ -1697,7 +1697,7 @@ namespace ODataProvider {
 				flag = name.IndexOf(cache.ServiceVersion + ".") <= -1;
 				if ( !flag )
 				{
-					string shortName = TextHelper.a(name, cache.ServiceVersion.Length + 1);
+					string shortName = TextHelper.Substring(name, cache.ServiceVersion.Length + 1);
 					flag = !cache.ComplexTypes.ContainsKey(cache.Namespace + "." + shortName);
 					if ( !flag )
 					{
@@ -1709,7 +1709,7 @@ namespace ODataProvider {
 					flag = name.IndexOf(cache.Namespace + ".") <= -1;
 					if ( !flag )
 					{
-						string shortName = TextHelper.a(name, cache.Namespace.Length + 1);
+						string shortName = TextHelper.Substring(name, cache.Namespace.Length + 1);
 						flag = !cache.ComplexTypes.ContainsKey(cache.ServiceVersion + "." + shortName);
 						if ( !flag )
 						{
@@ -1736,7 +1736,7 @@ namespace ODataProvider {
 				flag = name.IndexOf(cache.ServiceVersion + ".") <= -1;
 				if ( !flag )
 				{
-					string shortName = TextHelper.a(name, cache.ServiceVersion.Length + 1);
+					string shortName = TextHelper.Substring(name, cache.ServiceVersion.Length + 1);
 					flag = !cache.Associations.ContainsKey(cache.Namespace + "." + shortName);
 					if ( !flag )
 					{
@@ -1748,7 +1748,7 @@ namespace ODataProvider {
 					flag = name.IndexOf(cache.Namespace + ".") <= -1;
 					if ( !flag )
 					{
-						string shortName = TextHelper.a(name, cache.Namespace.Length + 1);
+						string shortName = TextHelper.Substring(name, cache.Namespace.Length + 1);
 						flag = !cache.Associations.ContainsKey(cache.ServiceVersion + "." + shortName);
 						if ( !flag )
 						{
@@ -1774,14 +1774,14 @@ namespace ODataProvider {
 				int count = response.DM("odata:header_name");
 				for ( int index = 0;  (index < count); index++ ) {
 					string headerName = response.AC("odata:header_name", index);
-					flag = !StringHelper.GD(connection.GetConnectionProperty("_sapcsrftoken")) || StringHelper.GD(headerName) || !StringHelper.sN(headerName, "X-CSRF-Token");
+					flag = !StringHelper.GD(connection.GetConnectionProperty("_sapcsrftoken")) || StringHelper.GD(headerName) || !StringHelper.EqualsIgnoreCase(headerName, "X-CSRF-Token");
 					if ( !flag )
 					{
 						connection.SetConnectionProperty("_sapcsrftoken", response.AC("odata:header_value", index));
 					}
 					else
 					{
-						flag = !StringHelper.GD(connection.GetConnectionProperty("_sapcookie")) || StringHelper.GD(headerName) || !StringHelper.sN(headerName, "cookies");
+						flag = !StringHelper.GD(connection.GetConnectionProperty("_sapcookie")) || StringHelper.GD(headerName) || !StringHelper.EqualsIgnoreCase(headerName, "cookies");
 						if ( !flag )
 						{
 							connection.SetConnectionProperty("_sapcookie", response.AC("odata:header_value", index));
@@ -1789,27 +1789,27 @@ namespace ODataProvider {
 						else
 						{
 							string version;
-							flag = !StringHelper.GD(connection.GetConnectionProperty("_DetectedODataVersion")) || StringHelper.GD(headerName) || !StringHelper.sN(headerName, "OData-Version");
+							flag = !StringHelper.GD(connection.GetConnectionProperty("_DetectedODataVersion")) || StringHelper.GD(headerName) || !StringHelper.EqualsIgnoreCase(headerName, "OData-Version");
 							if ( !flag )
 							{
 								version = response.AC("odata:header_value", index);
 								flag = version.IndexOf(';') <= -1;
 								if ( !flag )
 								{
-									version = TextHelper.a(version, 0, version.IndexOf(';'));
+									version = TextHelper.Substring(version, 0, version.IndexOf(';'));
 								}
 								connection.SetConnectionProperty("_DetectedODataVersion", version);
 							}
 							else
 							{
-								flag = !StringHelper.GD(connection.GetConnectionProperty("_DetectedODataVersion")) || StringHelper.GD(headerName) || !StringHelper.sN(headerName, "DataServiceVersion");
+								flag = !StringHelper.GD(connection.GetConnectionProperty("_DetectedODataVersion")) || StringHelper.GD(headerName) || !StringHelper.EqualsIgnoreCase(headerName, "DataServiceVersion");
 								if ( !flag )
 								{
 									version = response.AC("odata:header_value", index);
 									flag = version.IndexOf(';') <= -1;
 									if ( !flag )
 									{
-										version = TextHelper.a(version, 0, version.IndexOf(';'));
+										version = TextHelper.Substring(version, 0, version.IndexOf(';'));
 									}
 									connection.SetConnectionProperty("_DetectedODataVersion", version);
 								}
@@ -1864,7 +1864,7 @@ namespace ODataProvider {
 			}
 			catch ( CompileException ex )
 			{
-				bool flag = !this.UseCsrfToken || !StringHelper.WL(ex).Contains("403 Forbidden");
+				bool flag = !this.UseCsrfToken || !StringHelper.GetMessage(ex).Contains("403 Forbidden");
 				if ( !flag )
 				{
 					this.Connection.SetConnectionProperty("_sapcsrftoken", "");
@@ -1886,7 +1886,7 @@ namespace ODataProvider {
 			}
 			catch ( CompileException ex )
 			{
-				bool flag = !this.UseCsrfToken || !StringHelper.WL(ex).Contains("403 Forbidden");
+				bool flag = !this.UseCsrfToken || !StringHelper.GetMessage(ex).Contains("403 Forbidden");
 				if ( !flag )
 				{
 					this.Connection.SetConnectionProperty("_sapcsrftoken", "");

@@ -40,11 +40,11 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
   public ODataResponseReader(CommandArguments args) {
     base.Context = args;
     SetODataVersion(base.Context.DL("odataversion"));
-    useIdUrl = StringHelper.sh(base.Context.DL("useidurl"), useIdUrl);
+    useIdUrl = StringHelper.ToBool(base.Context.DL("useidurl"), useIdUrl);
     String [] parentIdNames = args.Qt().Do("parentid:*");
     foreach (String name in parentIdNames) {
       // Strips the 9-character "parentid:" prefix, so "parentid:Orders" is stored as "Orders".
-      parentIds.O(TextHelper.a(name, 9), args.DL(name));
+      parentIds.O(TextHelper.Substring(name, 9), args.DL(name));
     }
     if (!StringHelper.GD(base.Context.DL("format"))) {
       PayloadFormat = base.Context.DL("format").ToUpper();
@@ -137,7 +137,7 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
           atomReader.SetNameCase(CollectionFormat);
           atomReader.FeedString(text);
         } else {
-          error = ErrorFactory2.e("500", "Invalid markup. Expected xml or json, but instead found [{0}].", PayloadFormat);
+          error = ErrorFactory2.Create("500", "Invalid markup. Expected xml or json, but instead found [{0}].", PayloadFormat);
         }
       } catch (System.Exception ex) {
         error = ex;
@@ -159,7 +159,7 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
           atomReader.SetNameCase(CollectionFormat);
           atomReader.FeedChars(buffer, offset, count);
         } else {
-          error = ErrorFactory2.e("500", "Invalid markup. Expected xml or json, but instead found [{0}].", PayloadFormat);
+          error = ErrorFactory2.Create("500", "Invalid markup. Expected xml or json, but instead found [{0}].", PayloadFormat);
         }
       } catch (System.Exception ex) {
         error = ex;
@@ -299,10 +299,10 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
       if (StringHelper.GD(PushOnNavigation)) {
         if (parentType.Equals("EntitySet")) {
           // Removes the trailing slash, so "/json/d/results/" becomes "/json/d/results".
-          repeatPaths.Add(TextHelper.a(resultsPath, 0, resultsPath.Length - 1));
+          repeatPaths.Add(TextHelper.Substring(resultsPath, 0, resultsPath.Length - 1));
           repeatPaths.Add("/json/value" + entityName);
         } else {
-          repeatPaths.Add(TextHelper.a(resultsPath, 0, resultsPath.Length - 1));
+          repeatPaths.Add(TextHelper.Substring(resultsPath, 0, resultsPath.Length - 1));
           repeatPaths.Add("/json" + entityName);
         }
         MapRepeatPaths(nameMap, repeatPaths, subRepeatPaths, collectionMap, collections);
@@ -403,7 +403,7 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
       for (int i = 0; i < args.DE("elementmap:path"); i++) {
         nameMap.s("/json/" + args.LQ("elementmap:path", i), args.LQ("elementmap:name", i));
       }
-      if (StringHelper.sh(base.Context.DL("setrepeatnameelementmap"), false)) {
+      if (StringHelper.ToBool(base.Context.DL("setrepeatnameelementmap"), false)) {
         NameValueStore repeatNameMap = new NameValueStore();
         for (int i = 0; i < args.DE("repeatnameelementmap:path"); i++) {
           repeatNameMap.s("/json/" + args.LQ("repeatnameelementmap:path", i), args.LQ("repeatnameelementmap:name", i));

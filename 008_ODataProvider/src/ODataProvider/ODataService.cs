@@ -44,7 +44,7 @@ namespace ODataProvider {
 				TimezoneConversion = Context.DL("ConvertToTimezone");
 			}
 			if (!StringHelper.GD(Context.DL("useidurl"))) {
-				UseIdUrl = StringHelper.sh(Context.DL("useidurl"), UseIdUrl);
+				UseIdUrl = StringHelper.ToBool(Context.DL("useidurl"), UseIdUrl);
 			}
 		}
 
@@ -109,7 +109,7 @@ namespace ODataProvider {
 				AddResponseHeader(rText);
 			}
 			AddODataVersion(rText);
-			outputTables = StringHelper.jk(outputTables, "&apos;", "'");
+			outputTables = StringHelper.Replace(outputTables, "&apos;", "'");
 			string pd = Context.DL("postdata");
 			if (StringHelper.GD(pd))
 				pd = "";
@@ -235,7 +235,7 @@ namespace ODataProvider {
 			}
 			this.AddODataVersion(rText);
 
-			bool allowResourceUrl = StringHelper.sh(Context.DL("allowresourceurl"), false);
+			bool allowResourceUrl = StringHelper.ToBool(Context.DL("allowresourceurl"), false);
 
 			TablesFeedReader rlog = new TablesFeedReader(Context);
 			rlog.SetProcessEntries(getMetaData);
@@ -266,7 +266,7 @@ namespace ODataProvider {
 					rlog.FlushEntries();
 
 					//Get the last index of the "/"
-					orig_url = TextHelper.a(outputTables, 0, outputTables.LastIndexOf('/') + 1);
+					orig_url = TextHelper.Substring(outputTables, 0, outputTables.LastIndexOf('/') + 1);
 					try {
 						//Now pull the information
 						rlog.ServiceRoot = orig_url;
@@ -341,7 +341,7 @@ namespace ODataProvider {
 				if (this.PayloadFormat.Equals("ATOM") || this.PayloadFormat.Equals("XML")) {
 					pd = ODataFormatter.BuildEntryXml("", prefix, "", Context.DL("schemanamespace"), Context.DL("entityname"), PropertyDefinitions, ODataVersion, DateFormat, DateTimeFormat, DateTimeOffsetFormat, TimezoneConversion, "insert");
 				} else {
-					pd = ODataFormatter.BuildJsonEntry("", prefix, "", Context.DL("schemanamespace"), Context.DL("entityname"), PropertyDefinitions, ODataVersion, DateFormat, DateTimeFormat, DateTimeOffsetFormat, StringHelper.sh(Context.DL("excludeType"), false), TimezoneConversion, "insert");
+					pd = ODataFormatter.BuildJsonEntry("", prefix, "", Context.DL("schemanamespace"), Context.DL("entityname"), PropertyDefinitions, ODataVersion, DateFormat, DateTimeFormat, DateTimeOffsetFormat, StringHelper.ToBool(Context.DL("excludeType"), false), TimezoneConversion, "insert");
 				}
 			}
 			
@@ -425,7 +425,7 @@ namespace ODataProvider {
 			bool useeTags = true;
 
 			if (!StringHelper.GD(Context.DL("useetags"))) {
-				useeTags = BooleanParser.e(Context.DL("useetags"));
+				useeTags = BooleanParser.IsTrue(Context.DL("useetags"));
 			}
 
 			// ETags are on by default; without a stored etag, If-Match "*" is sent, which matches
@@ -460,7 +460,7 @@ namespace ODataProvider {
 					// use the "insert" mode.
 					pd = ODataFormatter.BuildEntryXml(outputTables, link, "", Context.DL("schemanamespace"), Context.DL("entityname"), PropertyDefinitions, ODataVersion, DateFormat, DateTimeFormat, DateTimeOffsetFormat, TimezoneConversion, "update");
 				} else {
-					pd = ODataFormatter.BuildJsonEntry("", link, "", Context.DL("schemanamespace"), Context.DL("entityname"), PropertyDefinitions, ODataVersion, DateFormat, DateTimeFormat, DateTimeOffsetFormat, StringHelper.sh(Context.DL("excludeType"), false), TimezoneConversion, "insert");
+					pd = ODataFormatter.BuildJsonEntry("", link, "", Context.DL("schemanamespace"), Context.DL("entityname"), PropertyDefinitions, ODataVersion, DateFormat, DateTimeFormat, DateTimeOffsetFormat, StringHelper.ToBool(Context.DL("excludeType"), false), TimezoneConversion, "insert");
 				}
 			}
 
@@ -511,7 +511,7 @@ namespace ODataProvider {
 			bool useeTags = true;
 
 			if (!StringHelper.GD(Context.DL("useetags"))) {
-				useeTags = BooleanParser.e(Context.DL("useetags"));
+				useeTags = BooleanParser.IsTrue(Context.DL("useetags"));
 			}
 
 			if (useeTags) {
@@ -552,7 +552,7 @@ namespace ODataProvider {
 
 			bool continueOnError = false;
 			if (!StringHelper.GD(Context.DL("continueonerror"))) {
-				continueOnError = StringHelper.sh(Context.DL("continueonerror"), false);
+				continueOnError = StringHelper.ToBool(Context.DL("continueonerror"), false);
 			}
 
 			AddODataVersion(rText);
@@ -601,7 +601,7 @@ namespace ODataProvider {
 				// Each part's body begins after its first blank line; the +2 keeps one line break
 				// at the front of the body.
 				if (s.IndexOf("\r\n\r\n") > -1) {
-					responses.Add(TextHelper.a(s, s.IndexOf("\r\n\r\n") + 2));
+					responses.Add(TextHelper.Substring(s, s.IndexOf("\r\n\r\n") + 2));
 				}
 			}
 
@@ -651,7 +651,7 @@ namespace ODataProvider {
 			AddODataVersion(rText);
 
 			//And POST DATA
-			url = StringHelper.jk(url, "&apos;", "'");
+			url = StringHelper.Replace(url, "&apos;", "'");
 			string pd = Context.DL("postdata");
 			if (StringHelper.GD(pd))
 				pd = "";
@@ -823,7 +823,7 @@ namespace ODataProvider {
 					queryString = queryString + "?" + Context.DL("customurlparams");
 				}
 			} else if (querytype.Equals("insert")) {
-				queryString = outputTables + StringHelper.GI(Context.DL("entityset"));
+				queryString = outputTables + StringHelper.UrlEncode(Context.DL("entityset"));
 				if (!StringHelper.GD(Context.DL("customurlparams"))) {
 					queryString = queryString + "?" + Context.DL("customurlparams");
 				}
@@ -842,8 +842,8 @@ namespace ODataProvider {
 						// "Orders,Items".
 						if (expandClause.StartsWith("Inline")) {
 							//Don't need the first term in the expand clause - it has already been checked
-							expandClause = TextHelper.a(expandClause, 6, expandClause.Length);
-							expandClause = StringHelper.jk(expandClause, ",Inline", "");
+							expandClause = TextHelper.Substring(expandClause, 6, expandClause.Length);
+							expandClause = StringHelper.Replace(expandClause, ",Inline", "");
 						}
 					}
 
@@ -860,7 +860,7 @@ namespace ODataProvider {
 								throw new ClientException("Either specify a directurl, or enter the entityset and url to the Odata services file.");
 							}
 
-							prefix = outputTables + StringHelper.GI(Context.DL("entityset"));
+							prefix = outputTables + StringHelper.UrlEncode(Context.DL("entityset"));
 						}
 
 						// Count-only targets "{entityset}/$count" and, below, leaves out orderby,
@@ -891,41 +891,41 @@ namespace ODataProvider {
 						//if select was set and is not null
 						if (!StringHelper.GD(Context.DL("select"))) {
 							//This is a workaround to address the limitations of having long URLs
-							if (Context.DL("select").Length < StringHelper.ss(Context.DL("maxselectlength"), 1000)) {
-								prefix = prefix + "$select=" + StringHelper.GI(StringHelper.jk(Context.DL("select"), " ", "")) + "&";
+							if (Context.DL("select").Length < StringHelper.ToInt(Context.DL("maxselectlength"), 1000)) {
+								prefix = prefix + "$select=" + StringHelper.UrlEncode(StringHelper.Replace(Context.DL("select"), " ", "")) + "&";
 							}
 						}
 
 						//if filter was set and is not null
 						if (!StringHelper.GD(Context.DL("filter"))) {
-							prefix = prefix + "$filter=" + StringHelper.GI(Context.DL("filter")) + "&";
+							prefix = prefix + "$filter=" + StringHelper.UrlEncode(Context.DL("filter")) + "&";
 						}
 
 						//if orderby was set and is not null
 						if (!StringHelper.GD(Context.DL("orderby")) && !count.ToLower().Equals("countonly")) {
-							prefix = prefix + "$orderby=" + StringHelper.GI(Context.DL("orderby")) + "&";
+							prefix = prefix + "$orderby=" + StringHelper.UrlEncode(Context.DL("orderby")) + "&";
 						}
 
 						//if skip was set and is not null
 						if (!StringHelper.GD(Context.DL("skip")) && !count.ToLower().Equals("countonly")) {
-							prefix = prefix + "$skip=" + StringHelper.GI(StringHelper.jk(Context.DL("skip"), " ", "")) + "&";
+							prefix = prefix + "$skip=" + StringHelper.UrlEncode(StringHelper.Replace(Context.DL("skip"), " ", "")) + "&";
 						}
 
 						//if top was set and is not null
 						if (!StringHelper.GD(Context.DL("top")) && !count.ToLower().Equals("countonly")) {
-							prefix = prefix + "$top=" + StringHelper.GI(StringHelper.jk(Context.DL("top"), " ", "")) + "&";
+							prefix = prefix + "$top=" + StringHelper.UrlEncode(StringHelper.Replace(Context.DL("top"), " ", "")) + "&";
 						}
 					}
 					//Expand clause valid even if using idtype search method
 					if (!StringHelper.GD(expandClause) && !count.ToLower().Equals("countonly")) {
-						prefix = prefix + "$expand=" + StringHelper.GI(expandClause) + "&";
+						prefix = prefix + "$expand=" + StringHelper.UrlEncode(expandClause) + "&";
 					}
 
 					//Other URL params if needed - make sure it starts with a &
 					if (!StringHelper.GD(Context.DL("customqueryoptions"))) {
 						string custom = Context.DL("customqueryoptions");
 						if (custom.StartsWith("&")) {
-							custom = TextHelper.a(custom, 1, custom.Length - 1);
+							custom = TextHelper.Substring(custom, 1, custom.Length - 1);
 						}
 						prefix += custom;
 					}
@@ -943,7 +943,7 @@ namespace ODataProvider {
 					// Each option ends in '&'; the last one is cut, e.g. "Items?$top=5&" becomes
 					// "Items?$top=5".
 					if (prefix.EndsWith("&")) {
-						prefix = TextHelper.a(prefix, 0, prefix.Length - 1);
+						prefix = TextHelper.Substring(prefix, 0, prefix.Length - 1);
 					}
 
 					queryString = prefix;
@@ -957,8 +957,8 @@ namespace ODataProvider {
 			// SharePoint Online writes need a form digest: "/_api/contextinfo" is requested, and
 			// its FormDigestValue is sent as X-RequestDigest. The request URL is restored before
 			// the real call.
-			if (StringHelper.sh(Context.DL("usesponlineauth"), false) && url.IndexOf("/_api/") > -1) {				
-				string cutIndex = TextHelper.a(url, 0, url.IndexOf("/_api/") + 6);
+			if (StringHelper.ToBool(Context.DL("usesponlineauth"), false) && url.IndexOf("/_api/") > -1) {				
+				string cutIndex = TextHelper.Substring(url, 0, url.IndexOf("/_api/") + 6);
 				string origUrl = rText.eY();
 				rText.iO(cutIndex + "contextinfo");
 				HttpRequestHandler contextInfo = new HttpRequestHandler(rText);
@@ -993,10 +993,10 @@ namespace ODataProvider {
 					// asked.
 					rText.W("Authorization", OAuthFlow.BuildSignedUrl(rauto, "POST", oDataConnectionString));
 					if (restVerb.Equals("GET")) {
-						bool tokenToLower = StringHelper.sh(Context.DL("UseLowerCaseForBearerToken"), false);
+						bool tokenToLower = StringHelper.ToBool(Context.DL("UseLowerCaseForBearerToken"), false);
 						string tokenString = OAuthFlow.BuildSignedUrl(rauto, "GET", oDataConnectionString);
 						if (tokenToLower && tokenString.StartsWith("Bearer")) {
-							tokenString = "b" + TextHelper.a(tokenString, 1);
+							tokenString = "b" + TextHelper.Substring(tokenString, 1);
 						}
 						rText.W("Authorization", tokenString);
 					}
@@ -1007,7 +1007,7 @@ namespace ODataProvider {
 				bot.SetRequestBody(postdata);
 				
 				if (rlog != null) {
-					if (StringHelper.sh(Context.DL("addHeadersToOutput"), false)) {
+					if (StringHelper.ToBool(Context.DL("addHeadersToOutput"), false)) {
 						//add the header information to the connection's output
 						rlog.tv(true);
 						rlog.tJ(bot);
@@ -1034,19 +1034,19 @@ namespace ODataProvider {
 				// A 404 on an id request, or a message matching any "keynotfoundmessage", is
 				// raised as ConnectorFaultException; other compile errors are rethrown.
 				if (bot != null && bot.GetStatusCode() == 404 && "id".Equals(keyoutput)) {
-					throw new ConnectorFaultException(StringHelper.WL(ex));
+					throw new ConnectorFaultException(StringHelper.GetMessage(ex));
 				}
 				//search for other keyNotFoundExceptions
 				for (int k = 0; k < this.Context.DE("keynotfoundmessage"); k++) {
 					string msg = Context.LQ("keynotfoundmessage", k);
-					if (!StringHelper.GD(msg) && StringHelper.jW(StringHelper.WL(ex), msg, true)) {
-						throw new ConnectorFaultException(StringHelper.WL(ex));
+					if (!StringHelper.GD(msg) && StringHelper.jW(StringHelper.GetMessage(ex), msg, true)) {
+						throw new ConnectorFaultException(StringHelper.GetMessage(ex));
 					}
 				}
 				throw ex;
 				
 			} catch (System.Exception e) {
-				string exmsg = StringHelper.WL(e);
+				string exmsg = StringHelper.GetMessage(e);
 				 
 				// An "Interrupted." error is swallowed, and the partial ResponseBuffer is
 				// returned.
@@ -1163,7 +1163,7 @@ namespace ODataProvider {
 							//type could have the rest of the schema in it if its complexName
 							if (tpe.IndexOf("Edm.") > -1) {
 								//we have the entity type and then Edm.<primtitivetype> - we just need the primitivetype
-								p.InternalDataType = TextHelper.a(tpe, tpe.IndexOf("Edm."));
+								p.InternalDataType = TextHelper.Substring(tpe, tpe.IndexOf("Edm."));
 							} else {
 								p.InternalDataType = tpe;
 							}
@@ -1177,7 +1177,7 @@ namespace ODataProvider {
 							p.Caption = Context.LQ("propertyvalue", i);
 						}
 						p.InternalColumnName = key;
-						p.InternalDataType = TextHelper.a(type, 0, type.IndexOf(".Edm."));
+						p.InternalDataType = TextHelper.Substring(type, 0, type.IndexOf(".Edm."));
 						p.IsEnumeration = true;
 						this.PropertyDefinitions.O(p.InternalColumnName, p); //add the name corresponding to the value type in case it is null						
 					} else {
@@ -1195,7 +1195,7 @@ namespace ODataProvider {
 
 		/// <param name="rText"></param>
 		private void AddResponseHeader(HttpRequest rText) {
-			if (StringHelper.sh(Context.DL("appendAcceptHeader"), true)) {
+			if (StringHelper.ToBool(Context.DL("appendAcceptHeader"), true)) {
 				if (this.PayloadFormat.Equals("ATOM") || this.PayloadFormat.Equals("XML")) {
 					rText.W("accept", "application/atom+xml,application/atomsvc+xml,application/xml");
 				} else {
@@ -1245,9 +1245,9 @@ namespace ODataProvider {
 			if (!StringHelper.GD(oVersion)) {
 				// Text after ';' is dropped, e.g. "3.0;NetFx" gives 3.0; "auto" maps to -1.
 				if (oVersion.IndexOf(';') > 0) {
-					oVersion = TextHelper.a(oVersion, 0, oVersion.IndexOf(';'));
+					oVersion = TextHelper.Substring(oVersion, 0, oVersion.IndexOf(';'));
 				}
-				if (TextHelper.e(oVersion, "auto")) {
+				if (TextHelper.EqualsIgnoreCase(oVersion, "auto")) {
 					this.ODataVersion = -1;
 				} else {
 					this.ODataVersion = StringHelper.q(oVersion, 3, CultureInfo.GetCultureInfo("en-US"));
@@ -1266,11 +1266,11 @@ namespace ODataProvider {
 
 		protected internal void WriteLog(int logLevel, string message) {
 			// Logging needs both a log file and a verbosity at least as high as the message level.
-			if (StringHelper.GD(Context.DL("logfile")) || StringHelper.GD(Context.DL("verbosity")) || StringHelper.ss(Context.DL("verbosity"), 1) < logLevel) {
+			if (StringHelper.GD(Context.DL("logfile")) || StringHelper.GD(Context.DL("verbosity")) || StringHelper.ToInt(Context.DL("verbosity"), 1) < logLevel) {
 				return;
 			}
 			Logger nlog = Logger.V(Context.DL("logfile"));
-			nlog.a(StringHelper.ss(Context.DL("verbosity"), 1), message);
+			nlog.a(StringHelper.ToInt(Context.DL("verbosity"), 1), message);
 
 		}
 

@@ -28,9 +28,9 @@ namespace ODataProvider {
           }
           ExecuteInsert(args, ColumnMap, new DeleteOperation(), EntitySetName, "", EntityKind, "update");
         } catch (CompileException ex) {
-          condition = !StringHelper.WL(ex).Contains("Resource not found for the segment") && !StringHelper.WL(ex).Contains("The specified entity does not exist.") && !StringHelper.WL(ex).Contains("Resource could not be discovered.") && !StringHelper.WL(ex).Contains("Id is malformed.");
+          condition = !StringHelper.GetMessage(ex).Contains("Resource not found for the segment") && !StringHelper.GetMessage(ex).Contains("The specified entity does not exist.") && !StringHelper.GetMessage(ex).Contains("Resource could not be discovered.") && !StringHelper.GetMessage(ex).Contains("Id is malformed.");
           if (!condition) {
-            throw new ConnectorFaultException(StringHelper.WL(ex));
+            throw new ConnectorFaultException(StringHelper.GetMessage(ex));
           }
           throw ex;
         }
@@ -56,10 +56,10 @@ namespace ODataProvider {
       string sourceTblName = parser.GetUpdate().GetSelect().GetTable().GetName();
       string destTblName = table.GetTableName();
       String tableHRef = table.GetExtraInfo("other:TableHref");
-      String host = TextHelper.a(tableHRef, tableHRef.IndexOf("://") + 3);
+      String host = TextHelper.Substring(tableHRef, tableHRef.IndexOf("://") + 3);
       bool condition = host.IndexOf("/") > -1;
       if (condition) {
-        host = TextHelper.a(host, 0, host.IndexOf("/"));
+        host = TextHelper.Substring(host, 0, host.IndexOf("/"));
       }
       double version = GetODataVersionNumber();
       string contentType = GetContentType(table);
@@ -77,7 +77,7 @@ namespace ODataProvider {
           result = connectionInfo.i(sourceTblName);
         }
       } catch (Exception ex) {
-        throw new ClientException(ErrorFormatter.X(ex));
+        throw new ClientException(ErrorFormatter.GetMessage(ex));
       }
 
       //Build the batch
@@ -86,7 +86,7 @@ namespace ODataProvider {
       condition = !StringHelper.GD(HttpMethod);
       if (!condition) { HttpMethod = GetODataVersionNumber() >= 3 ? "PATCH" : "PUT"; }
       condition = StringHelper.GD(Connection.GetConnectionProperty("UpdateHTTPMethod"));
-      if (!condition) { HttpMethod = StringHelper.GT(Connection.GetConnectionProperty("UpdateHTTPMethod")); }
+      if (!condition) { HttpMethod = StringHelper.ToUpperCase(Connection.GetConnectionProperty("UpdateHTTPMethod")); }
       if (result.Length > 0) {
         string[] keyArr = result[0].Do("*");
         for (int i = 0; i < result.Length; i++) {
@@ -139,7 +139,7 @@ namespace ODataProvider {
           if (!condition) {
             payload = "<?xml version=\"1.0\" encoding=\"utf-8\" standalone=\"yes\"?>\r\n" + payload;
           }
-          batch.vQ("Content-Length: " + StringHelper.WE(payload).Length + "\r\n");
+          batch.vQ("Content-Length: " + StringHelper.ToUtf8Bytes(payload).Length + "\r\n");
           batch.vQ("\r\n" + payload + "\r\n\r\n");
         }
       }
@@ -178,7 +178,7 @@ namespace ODataProvider {
         connectionInfo.d("LastResultInfo");
         connectionInfo.q(identColumns);
       } catch (Exception ex) {
-        throw new ClientException(ErrorFormatter.X(ex));
+        throw new ClientException(ErrorFormatter.GetMessage(ex));
       }
       for (int i = 0; i < results.Length; i++) {
         NameValueStore idents = (NameValueStore)batchArray.vJ(i);
@@ -195,14 +195,14 @@ namespace ODataProvider {
         try {
           connectionInfo.b("LastResultInfo", resultRow);
         } catch (Exception ex) {
-          throw new CompileException("", ErrorFormatter.X(ex));
+          throw new CompileException("", ErrorFormatter.GetMessage(ex));
         }
       }
 
       try {
         connectionInfo.d(sourceTblName);
       } catch (Exception ex) {
-        throw new CompileException("", ErrorFormatter.X(ex));
+        throw new CompileException("", ErrorFormatter.GetMessage(ex));
       }
     }
 

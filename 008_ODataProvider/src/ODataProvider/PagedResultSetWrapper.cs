@@ -146,7 +146,7 @@ namespace ODataProvider
             }
             catch (Exception ex)
             {
-                throw new CompileException("WrapperResultSet", ErrorFormatter.X(ex), ex);
+                throw new CompileException("WrapperResultSet", ErrorFormatter.GetMessage(ex), ex);
             }
         }
 
@@ -174,7 +174,7 @@ namespace ODataProvider
             }
             catch (Exception ex)
             {
-                throw new CompileException("WrapperResultSet", ErrorFormatter.X(ex), ex);
+                throw new CompileException("WrapperResultSet", ErrorFormatter.GetMessage(ex), ex);
             }
         }
 
@@ -206,7 +206,7 @@ namespace ODataProvider
             }
             catch (Exception ex)
             {
-                throw new CompileException("WrapperResultSet", ErrorFormatter.X(ex), ex);
+                throw new CompileException("WrapperResultSet", ErrorFormatter.GetMessage(ex), ex);
             }
         }
 
@@ -221,7 +221,7 @@ namespace ODataProvider
             }
             catch (Exception ex)
             {
-                throw new CompileException("WrapperResultSet", ErrorFormatter.X(ex), ex);
+                throw new CompileException("WrapperResultSet", ErrorFormatter.GetMessage(ex), ex);
             }
         }
 
@@ -288,7 +288,7 @@ namespace ODataProvider
                 var message = "The method '{0}' is not supported yet.";
                 var array = new object[1];
                 array[0] = "setIndexWithinPage";
-                throw new CompileException(text, ErrorFactory2.c(message, array));
+                throw new CompileException(text, ErrorFactory2.Format(message, array));
             }
 
             return moved;
@@ -314,7 +314,7 @@ namespace ODataProvider
             var message = "The method '{0}' is not supported yet.";
             var array = new object[1];
             array[0] = "setCacheSize";
-            throw new CompileException(text, ErrorFactory2.c(message, array));
+            throw new CompileException(text, ErrorFactory2.Format(message, array));
         }
 
         //
@@ -337,7 +337,7 @@ namespace ODataProvider
                 var message = "The method '{0}' is not supported yet.";
                 var array = new object[1];
                 array[0] = "getRowsInPage";
-                throw new CompileException(text, ErrorFactory2.c(message, array));
+                throw new CompileException(text, ErrorFactory2.Format(message, array));
             }
 
             return rows;
@@ -363,7 +363,7 @@ namespace ODataProvider
                 var message = "The method '{0}' is not supported yet.";
                 var array = new object[1];
                 array[0] = "getCacheSize";
-                throw new CompileException(text, ErrorFactory2.c(message, array));
+                throw new CompileException(text, ErrorFactory2.Format(message, array));
             }
 
             return size;
@@ -389,7 +389,7 @@ namespace ODataProvider
                 var message = "The method '{0}' is not supported yet.";
                 var array = new object[1];
                 array[0] = "moveToFirstPage";
-                throw new CompileException(text, ErrorFactory2.c(message, array));
+                throw new CompileException(text, ErrorFactory2.Format(message, array));
             }
 
             return moved;
@@ -415,7 +415,7 @@ namespace ODataProvider
                 var message = "The method '{0}' is not supported yet.";
                 var array = new object[1];
                 array[0] = "nextPage";
-                throw new CompileException(text, ErrorFactory2.c(message, array));
+                throw new CompileException(text, ErrorFactory2.Format(message, array));
             }
 
             return fetched;
@@ -442,7 +442,7 @@ namespace ODataProvider
             bool flag = !(CurrentRow == -1);
             if (!flag)
             {
-                throw new CompileException("WrapperResultSet", ErrorFactory2.c("You must iterate through the result set and check for the next row before reading from it.", new object[0]));
+                throw new CompileException("WrapperResultSet", ErrorFactory2.Format("You must iterate through the result set and check for the next row before reading from it.", new object[0]));
             }
 
             // Both arrays are indexed by the requested column position, not by the inner result
@@ -483,7 +483,7 @@ namespace ODataProvider
                     }
                     catch (Exception ex)
                     {
-                        throw new CompileException("WrapperResultSet", ErrorFormatter.X(ex), ex);
+                        throw new CompileException("WrapperResultSet", ErrorFormatter.GetMessage(ex), ex);
                     }
                 }
                 else
@@ -557,11 +557,11 @@ namespace ODataProvider
                                 flag = logger == null;
                                 if (!flag)
                                 {
-                                    logger.Log(0, "", "Error: " + ErrorFormatter.X(ex));
+                                    logger.Log(0, "", "Error: " + ErrorFormatter.GetMessage(ex));
                                 }
                             }
 
-                            throw new CompileException("WrapperResultSet", ErrorFormatter.X(ex), ex);
+                            throw new CompileException("WrapperResultSet", ErrorFormatter.GetMessage(ex), ex);
                         }
 
                         try
@@ -593,7 +593,7 @@ namespace ODataProvider
                                     flag = logger == null;
                                     if (!flag)
                                     {
-                                        logger.Log(0, "", "Error: " + ErrorFormatter.X(ex));
+                                        logger.Log(0, "", "Error: " + ErrorFormatter.GetMessage(ex));
                                     }
                                 }
 
@@ -741,7 +741,7 @@ namespace ODataProvider
                 }
                 catch (Exception ex)
                 {
-                    throw new CompileException("WrapperResultSet", ErrorFormatter.X(ex), ex);
+                    throw new CompileException("WrapperResultSet", ErrorFormatter.GetMessage(ex), ex);
                 }
             }
 

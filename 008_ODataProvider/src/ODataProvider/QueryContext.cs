@@ -106,7 +106,7 @@ namespace ODataProvider {
         /// </summary>
         private static bool getConnectionBooleanProperty(IDataConnection conn, String name) {
             try {
-                return StringHelper.sh(conn.GetConnectionProperty(name), false);
+                return StringHelper.ToBool(conn.GetConnectionProperty(name), false);
             } catch (System.Exception) {
                 return false;
             }
@@ -118,7 +118,7 @@ namespace ODataProvider {
         /// </summary>
         private static int getIntConnectionProperty(IDataConnection conn, String name) {
             try {
-                return StringHelper.ss(conn.GetConnectionProperty(name), 0);
+                return StringHelper.ToInt(conn.GetConnectionProperty(name), 0);
             } catch (System.Exception) {
                 return 0;
             }
@@ -163,11 +163,11 @@ namespace ODataProvider {
             // A leading '@' is stripped, and so is '?' unless it is the whole name, so "@id",
             // "?id" and "id" all match one another.
             if (name[0] == '@' || (name[0] == '?' && name.Length > 1))
-                name = TextHelper.a(name, 1);
+                name = TextHelper.Substring(name, 1);
             foreach (QueryParameter parameter in all) {
                 string parameterName = parameter.GetName();
                 if (parameterName[0] == '@' || (parameterName[0] == '?' && parameterName.Length > 1))
-                    parameterName = TextHelper.a(parameterName, 1);
+                    parameterName = TextHelper.Substring(parameterName, 1);
                 if (AliasHelper.Y(name, parameterName))
                     return parameter;
             }

@@ -100,7 +100,7 @@ internal abstract class RequestBase : ProtocolBase
 				}
 				builder.vQ(key);
 				builder.vQ("=");
-				builder.vQ(StringHelper.GI((string)values.r(key)));
+				builder.vQ(StringHelper.UrlEncode((string)values.r(key)));
 			}
 			result = builder.ToString();
 			return result;
@@ -113,7 +113,7 @@ internal abstract class RequestBase : ProtocolBase
 			{
 				// Only http and https urls are accepted.
 				if (!Url.ToLower().StartsWith("http://") && !Url.ToLower().StartsWith("https://"))
-					throw (ErrorFactory2.e("HttpException", "The url must begin with http:// or https://"));
+					throw (ErrorFactory2.Create("HttpException", "The url must begin with http:// or https://"));
 			}
 			User = args.DL("user");
 			Password = args.DL("password");
@@ -127,7 +127,7 @@ internal abstract class RequestBase : ProtocolBase
 				for (int index = 0; index < cookieKeys.Length; index++)
 				{
 					string key = cookieKeys[index];
-					this.Cookies.s(TextHelper.a(key, 7), Parameters.DL(key));
+					this.Cookies.s(TextHelper.Substring(key, 7), Parameters.DL(key));
 				}
 			}
 			if (args.DE("internalconfig") > 0)
@@ -205,7 +205,7 @@ internal abstract class RequestBase : ProtocolBase
 			}
 			else
 			{
-				FollowRedirects = BooleanParser.e(args.DL("followredirects"));
+				FollowRedirects = BooleanParser.IsTrue(args.DL("followredirects"));
 			}
 			IfModifiedSince = args.DL("ifmodifiedsince");
 			ContentType = args.DL("contenttype");
@@ -229,10 +229,10 @@ internal abstract class RequestBase : ProtocolBase
 			if (!StringHelper.GD(args.DL("verbosity")))
 			{
 				LogFile = args.DL("logfile");
-				Verbosity = StringHelper.ss(args.DL("verbosity"), 1);
+				Verbosity = StringHelper.ToInt(args.DL("verbosity"), 1);
 				ConnectionId = args.DL("connectionid");
 			}
-			UseManagedSecurityApi = StringHelper.sh(args.DL("UseManagedSecurityAPI"), false);
+			UseManagedSecurityApi = StringHelper.ToBool(args.DL("UseManagedSecurityAPI"), false);
 		}
 		public void AddFormField(string name, string value)
 		{
@@ -557,7 +557,7 @@ internal abstract class RequestBase : ProtocolBase
 			{
 				if (value.StartsWith("file://"))
 				{
-					Data = StringHelper.s(TextHelper.a(value, "file://".Length));
+					Data = StringHelper.s(TextHelper.Substring(value, "file://".Length));
 				}
 				else
 				{

@@ -285,17 +285,17 @@ namespace ODataProvider
 			if (catalog == null)
 			{
 				prefix = BuildKey(catalog, null, null);
-				prefix = TextHelper.a(prefix, 0, prefix.Length - 3);
+				prefix = TextHelper.Substring(prefix, 0, prefix.Length - 3);
 			}
 			else if (schema == null)
 			{
 				prefix = BuildKey(catalog, null, null);
-				prefix = TextHelper.a(prefix, 0, prefix.Length - 2);
+				prefix = TextHelper.Substring(prefix, 0, prefix.Length - 2);
 			}
 			else
 			{
 				prefix = BuildKey(catalog, schema, null);
-				prefix = TextHelper.a(prefix, 0, prefix.Length - 1);
+				prefix = TextHelper.Substring(prefix, 0, prefix.Length - 1);
 			}
 
 			ValueList<ColumnInfo> retValList = null;
@@ -305,7 +305,7 @@ namespace ODataProvider
 				string itemKey = (string)itor.DS();
 				// Column results are concatenated in dictionary enumeration order, so no table
 				// order is guaranteed.
-				if (StringHelper.u(itemKey, prefix, false))
+				if (StringHelper.StartsWith(itemKey, prefix, false))
 				{
 					if (retValList == null)
 						retValList = new ValueList<ColumnInfo>();
@@ -556,7 +556,7 @@ namespace ODataProvider
 		{
 			CacheEntry ci = new CacheEntry();
 			ci.r = columninfos;
-			ci.w = ArrayHelper.O();
+			ci.w = ArrayHelper.CurrentTimeMillis();
 			columnCache.O(key, ci);
 		}
 
@@ -564,7 +564,7 @@ namespace ODataProvider
 		{
 			CacheEntry ci = new CacheEntry();
 			ci.r = indexinfos;
-			ci.w = ArrayHelper.O();
+			ci.w = ArrayHelper.CurrentTimeMillis();
 			indexCache.O(key, ci);
 		}
 
@@ -572,7 +572,7 @@ namespace ODataProvider
 		{
 			CacheEntry ci = new CacheEntry();
 			ci.r = spparameterinfos;
-			ci.w = ArrayHelper.O();
+			ci.w = ArrayHelper.CurrentTimeMillis();
 			parameterCache.O(key, ci);
 		}
 

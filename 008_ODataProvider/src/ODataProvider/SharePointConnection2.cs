@@ -196,17 +196,17 @@ namespace ODataProvider
 					throw;
 				}
 
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 			hideConnectionString = this.GetBoolProperty("HideConnectionStringInLog", false);
 			maskSensitive = this.GetBoolProperty("MaskSensitiveConnectionProperties", true);
 
-			message.vQ(LogMessages.O("Opened {0} connection. Version: {1}.", "SharePoint", "19.0.7285.0"));
+			message.vQ(LogMessages.Format("Opened {0} connection. Version: {1}.", "SharePoint", "19.0.7285.0"));
 
-			if (!StringHelper.GD(edition)) message.vQ(" ").vQ(LogMessages.O("Edition: [{0}].", edition));
+			if (!StringHelper.GD(edition)) message.vQ(" ").vQ(LogMessages.Format("Edition: [{0}].", edition));
 
 			WriteLog(message.ToString(), 1);
-			WriteLog(LogMessages.O("Connection String: {0}", (hideConnectionString ? "***connection string masked***" : this.BuildConnectionString(false, maskSensitive))), 1);
+			WriteLog(LogMessages.Format("Connection String: {0}", (hideConnectionString ? "***connection string masked***" : this.BuildConnectionString(false, maskSensitive))), 1);
 
 			if (this.GetBoolProperty("ConnectOnOpen", false))
 			{
@@ -229,11 +229,11 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				WriteLog("Failed to close SharePoint connection. " + StringHelper.WL(ex), 1);
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				WriteLog("Failed to close SharePoint connection. " + StringHelper.GetMessage(ex), 1);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 
-			WriteLog(LogMessages.O("Closed {0} connection.", "SharePoint"), 1);
+			WriteLog(LogMessages.Format("Closed {0} connection.", "SharePoint"), 1);
 
 			if (logger != null)
 			{
@@ -259,7 +259,7 @@ namespace ODataProvider
 				{
 					throw;
 				}
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 		}
 
@@ -389,7 +389,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 		}
 
@@ -411,7 +411,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 		}
 
@@ -432,7 +432,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 		}
 
@@ -448,7 +448,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 		}
 
@@ -472,7 +472,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 		}
 
@@ -489,7 +489,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 		}
 
@@ -508,7 +508,7 @@ namespace ODataProvider
 				// alone throws.
 				if (hasReference && reference.IndexOf('.') == -1)
 				{
-					throw ErrorFactory2.e("ConnectionException", "Reference [{0}] does not contain table name and column name.", reference);
+					throw ErrorFactory2.Create("ConnectionException", "Reference [{0}] does not contain table name and column name.", reference);
 				}
 
 				if (isKey || hasReference)
@@ -535,13 +535,13 @@ namespace ODataProvider
 			string providerName = GetCacheDriver().W();
 			if (StringHelper.GD(providerName))
 			{
-				throw ErrorFactory2.e("CacheException", "No driver for the cache database was configured. Set this with the CacheDriver property.");
+				throw ErrorFactory2.Create("CacheException", "No driver for the cache database was configured. Set this with the CacheDriver property.");
 			}
 
 			string cacheConnection = GetCacheDriver().m();
 			if (StringHelper.GD(cacheConnection))
 			{
-				throw ErrorFactory2.e("CacheException", "The connection string to the cache was not configured. Set this with the CacheConnection property.");
+				throw ErrorFactory2.Create("CacheException", "The connection string to the cache was not configured. Set this with the CacheConnection property.");
 			}
 
 			NameValueStore cacheProperties = new NameValueStore();
@@ -641,17 +641,17 @@ namespace ODataProvider
 
 		public object GetRawConnectionProperty(string name)
 		{
-			string key = StringHelper.Gs(name);
+			string key = StringHelper.ToLowerCase(name);
 
 			if (connectionProperties.ContainsKey(key))
 			{
 				return connectionProperties.e(key);
 			}
-			else if (StringHelper.sr("_userconnection", name))
+			else if (StringHelper.EqualsIgnoreCase("_userconnection", name))
 			{
 				return instanceId;
 			}
-			else if (StringHelper.sr("_defaultlocation", name))
+			else if (StringHelper.EqualsIgnoreCase("_defaultlocation", name))
 			{
 				string location = GetConnectionProperty("Location");
 				if (location == null || location.Length <= 0)
@@ -679,7 +679,7 @@ namespace ODataProvider
 		{
 			try
 			{
-				return StringHelper.sh(GetConnectionProperty(name), defaultValue);
+				return StringHelper.ToBool(GetConnectionProperty(name), defaultValue);
 			}
 			catch (CompileException)
 			{
@@ -691,7 +691,7 @@ namespace ODataProvider
 		{
 			try
 			{
-				return StringHelper.ss(GetConnectionProperty(name), defaultValue);
+				return StringHelper.ToInt(GetConnectionProperty(name), defaultValue);
 			}
 			catch (CompileException)
 			{
@@ -769,7 +769,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 		}
 
@@ -782,7 +782,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 		}
 
@@ -795,7 +795,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 		}
 
@@ -808,7 +808,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 		}
 
@@ -833,7 +833,7 @@ namespace ODataProvider
 				}
 				catch (Exception ex)
 				{
-					WriteLog(StringHelper.WL(ex), 1);
+					WriteLog(StringHelper.GetMessage(ex), 1);
 				}
 			}
 
@@ -1034,7 +1034,7 @@ namespace ODataProvider
 			try
 			{
 				// A missing or unparsable Timeout keeps 15.
-				timeout = BooleanParser.c(GetConnectionProperty("Timeout"));
+				timeout = BooleanParser.ParseInt(GetConnectionProperty("Timeout"));
 			}
 			catch (Exception) {
 			}
@@ -1050,7 +1050,7 @@ namespace ODataProvider
 			}
 
 			string scheme = StringHelper.Wm(location);
-			if (StringHelper.sN("file", scheme))
+			if (StringHelper.EqualsIgnoreCase("file", scheme))
 			{
 				location = StringHelper.W(location);
 			}
@@ -1143,7 +1143,7 @@ namespace ODataProvider
 			string schema = GetSchemaName();
 			// The default "SharePoint" schema maps to Location itself. Any other schema maps to a
 			// location combined with the schema name, which ValidateLocation requires to exist.
-			if (schema == null || TextHelper.e(schema, "SharePoint"))
+			if (schema == null || TextHelper.EqualsIgnoreCase(schema, "SharePoint"))
 			{
 				return this.GetLocation();
 			}
@@ -1168,7 +1168,7 @@ namespace ODataProvider
 				// other profile value is used as the schema as is.
 				if (StringHelper.z(profile, ".apip", true))
 				{
-					schema = StringHelper.jk(StringHelper.jk(profile, StringHelper.Y(profile) + "\\", ""), ".apip", "");
+					schema = StringHelper.Replace(StringHelper.Replace(profile, StringHelper.Y(profile) + "\\", ""), ".apip", "");
 				}
 				else
 				{
@@ -1282,11 +1282,11 @@ namespace ODataProvider
 				}
 				if (maskSensitive)
 				{
-					if (StringHelper.sN(name, "cacheconnection"))
+					if (StringHelper.EqualsIgnoreCase(name, "cacheconnection"))
 					{
 						value = StringHelper.Ud(value, false);
 					}
-					else if (StringHelper.sN(name, "other"))
+					else if (StringHelper.EqualsIgnoreCase(name, "other"))
 					{
 						value = StringHelper.jy(value, false, ConnectionProperties.GetPasswordPropertyNames());
 					}
@@ -1303,7 +1303,7 @@ namespace ODataProvider
 				{
 					builder.vQ(";");
 				}
-				builder.vQ(StringHelper.Uo("{0}={1}", name, value));
+				builder.vQ(StringHelper.Format("{0}={1}", name, value));
 			}
 
 			return builder.ToString();
@@ -1324,7 +1324,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 		}
 
@@ -1344,7 +1344,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 		}
 
@@ -1377,7 +1377,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 		}
 
@@ -1466,7 +1466,7 @@ namespace ODataProvider
 					if (bulkKeywords == null)
 					{
 						StringDictionary<string, bool> keywords = new StringDictionary<string, bool>();
-						string[] supported = StringHelper.b(ConnectionProperties.GetSupportedKeywords(), true, ",", true);
+						string[] supported = StringHelper.Split(ConnectionProperties.GetSupportedKeywords(), true, ",", true);
 						if (supported != null)
 						{
 							foreach (string name in supported)
@@ -1484,7 +1484,7 @@ namespace ODataProvider
 		public EvdeFen.Sql.IBatchOperationMgr CreateBatchManager(SqlStatement statement)
 		{
 			// "General" mode always uses the general batch manager, whatever the keywords say.
-			if (StringHelper.sN("General", this.GetDbOptionString(EvdeFen.Sql.DbOptions.BatchOperationMode)))
+			if (StringHelper.EqualsIgnoreCase("General", this.GetDbOptionString(EvdeFen.Sql.DbOptions.BatchOperationMode)))
 			{
 				return new GeneralBatchManager(this);
 			}
@@ -1496,28 +1496,28 @@ namespace ODataProvider
 			{
 				if (statement is SqlInsertStatement)
 				{
-					if (StringHelper.sc(keywords, "BULK_INSERT"))
+					if (StringHelper.ContainsIgnoreCase(keywords, "BULK_INSERT"))
 					{
 						useBulk = true;
 					}
 				}
 				else if (statement is SqlUpdateStatement)
 				{
-					if (StringHelper.sc(keywords, "BULK_UPDATE"))
+					if (StringHelper.ContainsIgnoreCase(keywords, "BULK_UPDATE"))
 					{
 						useBulk = true;
 					}
 				}
 				else if (statement is SqlDeleteStatement)
 				{
-					if (StringHelper.sc(keywords, "BULK_DELETE"))
+					if (StringHelper.ContainsIgnoreCase(keywords, "BULK_DELETE"))
 					{
 						useBulk = true;
 					}
 				}
 				else if (statement is SqlUpsertStatement)
 				{
-					if (StringHelper.sc(keywords, "BULK_UPSERT"))
+					if (StringHelper.ContainsIgnoreCase(keywords, "BULK_UPSERT"))
 					{
 						useBulk = true;
 					}
@@ -1634,7 +1634,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 		}
 
@@ -1650,7 +1650,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 		}
 
@@ -1721,7 +1721,7 @@ namespace ODataProvider
 			string location = this.GetLocation();
 			string scheme = StringHelper.Wm(location);
 			// HTTP locations are not checked on disk.
-			if (StringHelper.sN("http", scheme))
+			if (StringHelper.EqualsIgnoreCase("http", scheme))
 			{
 				return;
 			}
@@ -1738,7 +1738,7 @@ namespace ODataProvider
 			{
 				try
 				{
-					StringHelper.u(defaultLocation);
+					StringHelper.CreateDirectory(defaultLocation);
 				}
 				catch (Exception)
 				{
@@ -1760,15 +1760,15 @@ namespace ODataProvider
 				{
 					if (isDefaultLocation)
 					{
-						StringHelper.u(folder);
+						StringHelper.CreateDirectory(folder);
 					}
 					else if (usesSchemaFolder)
 					{
-						throw ErrorFactory2.e("ConnectionException", "The file or the folder provided in the connection string does not exist. This provider uses multiple schemas so you must ensure a subfolder exists for the specified schema. Location: {0}", folder);
+						throw ErrorFactory2.Create("ConnectionException", "The file or the folder provided in the connection string does not exist. This provider uses multiple schemas so you must ensure a subfolder exists for the specified schema. Location: {0}", folder);
 					}
 					else
 					{
-						throw ErrorFactory2.e("ConnectionException", "The file or the folder provided in the connection string does not exist. Location: {0}", folder);
+						throw ErrorFactory2.Create("ConnectionException", "The file or the folder provided in the connection string does not exist. Location: {0}", folder);
 					}
 				}
 			}
@@ -1813,7 +1813,7 @@ namespace ODataProvider
 
 		public void SetConnectionValue(string name, object value)
 		{
-			string key = StringHelper.Gs(name);
+			string key = StringHelper.ToLowerCase(name);
 			// All whitespace is removed from the key, so "Cache Location" and "CacheLocation"
 			// address the same entry.
 			key = whitespacePattern.Replace(key, string.Empty);
@@ -1829,11 +1829,11 @@ namespace ODataProvider
 				string schemaProperty = this.GetDbOptionString(EvdeFen.Sql.DbOptions.SchemaProperty);
 				// A value stored under the option-defined catalog or schema property name is also
 				// copied to "catalog" or "schema". Later lookups by those fixed names then see it.
-				if (!StringHelper.GD(catalogProperty) && StringHelper.sN(key, catalogProperty))
+				if (!StringHelper.GD(catalogProperty) && StringHelper.EqualsIgnoreCase(key, catalogProperty))
 				{
 					connectionProperties.O("catalog", value);
 				}
-				else if (!StringHelper.GD(schemaProperty) && StringHelper.sN(key, schemaProperty))
+				else if (!StringHelper.GD(schemaProperty) && StringHelper.EqualsIgnoreCase(key, schemaProperty))
 				{
 					connectionProperties.O("schema", value);
 				}
@@ -1907,7 +1907,7 @@ namespace ODataProvider
 					if (logSink != null)
 					{
 						SetConnectionValue("logfile", logFile);
-						int sinkVerbosity = StringHelper.ss(GetConnectionProperty("Verbosity"), 3);
+						int sinkVerbosity = StringHelper.ToInt(GetConnectionProperty("Verbosity"), 3);
 						// With a sink attached, verbosity is raised to at least 3. A configured 1
 						// becomes 3, while 5 stays 5.
 						if (sinkVerbosity < 3)
@@ -1987,7 +1987,7 @@ namespace ODataProvider
 			PathInfo file = new PathInfo(path);
 			if (!file.F())
 			{
-				throw ErrorFactory2.e("ConnectionException", "Loading runtime settings failed. The file specified does not exist. File: {0}.", path);
+				throw ErrorFactory2.Create("ConnectionException", "Loading runtime settings failed. The file specified does not exist. File: {0}.", path);
 			}
 			string content = StringHelper.s(path);
 			int start;
@@ -2010,7 +2010,7 @@ namespace ODataProvider
 			}
 			// Surrounding whitespace is trimmed and each line becomes one ";"-separated pair, so a
 			// file with "A=1" and "B=2" on separate lines parses like "A=1;B=2".
-			content = TextHelper.a(content, start, end + 1).Replace("\r\n", "\n").Replace("\n", ";");
+			content = TextHelper.Substring(content, start, end + 1).Replace("\r\n", "\n").Replace("\n", ";");
 
 			NameValueStore values = ColumnProvider.O(content);
 			KeyEnumerator keys = values.i();
@@ -2079,7 +2079,7 @@ namespace ODataProvider
 						string type = row.Dk("info:type");
 						// Rows of type SUMMARY describe the provider, not a property, and are left
 						// out.
-						if (!StringHelper.sN("SUMMARY", type))
+						if (!StringHelper.EqualsIgnoreCase("SUMMARY", type))
 						{
 							result.Add(row);
 						}
@@ -2095,7 +2095,7 @@ namespace ODataProvider
 			CamlStringBuilder message = new CamlStringBuilder();
 
 			message.vQ("Executed connect: ");
-			long started = ArrayHelper.O();
+			long started = ArrayHelper.CurrentTimeMillis();
 			try
 			{
 				if (dataAccess == null)
@@ -2106,7 +2106,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				message.vQ(" Error: " + StringHelper.WL(ex));
+				message.vQ(" Error: " + StringHelper.GetMessage(ex));
 				WriteLog(message.ToString(), 0);
 				WriteException(ex, 0);
 				// CompileExceptions pass through unchanged. Anything else is wrapped with an empty
@@ -2115,10 +2115,10 @@ namespace ODataProvider
 				{
 					throw;
 				}
-				throw new CompileException("", ErrorFormatter.X(ex), ex);
+				throw new CompileException("", ErrorFormatter.GetMessage(ex), ex);
 			}
 
-			long finished = ArrayHelper.O();
+			long finished = ArrayHelper.CurrentTimeMillis();
 			message.vQ("Success: (" + (finished - started) + " ms)");
 			WriteLog(message.ToString(), 4);
 		}
@@ -2128,7 +2128,7 @@ namespace ODataProvider
 			CamlStringBuilder message = new CamlStringBuilder();
 			
 			message.vQ("Executed sys_disconnect: ");
-			long started = ArrayHelper.O();
+			long started = ArrayHelper.CurrentTimeMillis();
 			try
 			{
 				IDataAccess access = GetDataAccess();
@@ -2136,13 +2136,13 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				message.vQ(" Error: " + StringHelper.WL(ex));
+				message.vQ(" Error: " + StringHelper.GetMessage(ex));
 				WriteLog(message.ToString(), 0);
 				WriteException(ex, 0);
 				// A disconnect failure is logged and swallowed, so Close still runs ResetState.
 				return;
 			}
-			long finished = ArrayHelper.O();
+			long finished = ArrayHelper.CurrentTimeMillis();
 			message.vQ("Success: (" + (finished - started) + " ms)");
 			WriteLog(message.ToString(), 4);
 		}
@@ -2162,7 +2162,7 @@ namespace ODataProvider
 				}
 				catch (Exception ex)
 				{
-					WriteLog(StringHelper.WL(ex), 1);
+					WriteLog(StringHelper.GetMessage(ex), 1);
 				}
 			}
 		}
@@ -2183,7 +2183,7 @@ namespace ODataProvider
 				}
 				catch (Exception ex)
 				{
-					WriteLog(StringHelper.WL(ex), 1);
+					WriteLog(StringHelper.GetMessage(ex), 1);
 				}
 			}
 
@@ -2196,7 +2196,7 @@ namespace ODataProvider
 				}
 				else if (configured is string)
 				{
-					if (StringHelper.sN("MySQL", (String)configured))
+					if (StringHelper.EqualsIgnoreCase("MySQL", (String)configured))
 					{
 						dialect = new EvdeFen.Sql.MySQLDialect();
 					}
@@ -2221,7 +2221,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				WriteLog(StringHelper.WL(ex), 1);
+				WriteLog(StringHelper.GetMessage(ex), 1);
 			}
 
 			try
@@ -2239,7 +2239,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				WriteLog(StringHelper.WL(ex), 1);
+				WriteLog(StringHelper.GetMessage(ex), 1);
 			}
 
 			try
@@ -2251,7 +2251,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				WriteLog(StringHelper.WL(ex), 1);
+				WriteLog(StringHelper.GetMessage(ex), 1);
 			}
 
 			try
@@ -2267,7 +2267,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				WriteLog(StringHelper.WL(ex), 1);
+				WriteLog(StringHelper.GetMessage(ex), 1);
 			}
 
 			try
@@ -2283,7 +2283,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				WriteLog(StringHelper.WL(ex), 1);
+				WriteLog(StringHelper.GetMessage(ex), 1);
 			}
 		}
 
@@ -2347,7 +2347,7 @@ namespace ODataProvider
 						// All capabilities start enabled. A listed name without a value, or with
 						// "true", enables it; any other value disables it. "X=false" turns X off
 						// and leaves the rest on.
-						enabled[index] = entry.M == null || StringHelper.sN("true", entry.M);
+						enabled[index] = entry.M == null || StringHelper.EqualsIgnoreCase("true", entry.M);
 						break;
 					}
 				}
@@ -2398,7 +2398,7 @@ namespace ODataProvider
 					}
 					else
 					{
-						throw new ErrorFormatter(ErrorFactory2.c("The column name [{0}] already exists.", column.GetColumnName()));
+						throw new ErrorFormatter(ErrorFactory2.Format("The column name [{0}] already exists.", column.GetColumnName()));
 					}
 				}
 			}
@@ -2888,7 +2888,7 @@ namespace ODataProvider
 						EvdeFen.Sql.ColumnInfo extensionColumn = extensionColumns.e(index);
 						// An extension column applies when it names no table, or when its column
 						// name equals the requested table.
-						if (StringHelper.GD(extensionColumn.GetTableName()) || (!StringHelper.GD(table) && StringHelper.sN(table, extensionColumn.GetColumnName())))
+						if (StringHelper.GD(extensionColumn.GetTableName()) || (!StringHelper.GD(table) && StringHelper.EqualsIgnoreCase(table, extensionColumn.GetColumnName())))
 						{
 							columns.Y(ColumnInfo.CreateFrom(extensionColumn, ordinal++, lastColumn.GetCatalogName(), lastColumn.GetSchemaName(), lastColumn.GetTableName(), lastColumn.GetTableAlias(), extensionColumn.GetColumnName(), extensionColumn.GetColumnAlias(), extensionColumn.GetDataType(), extensionColumn.GetBinaryDataType(), extensionColumn.GetColumnSize(), extensionColumn.GetPrecision(), extensionColumn.GetScale(), extensionColumn.GetIsDbGenerated(), extensionColumn.GetIsOwnedByDB(), extensionColumn.GetIsHidden(), extensionColumn.GetIsNullable(), extensionColumn.GetIsReadonly(), extensionColumn.GetIsKey(), extensionColumn.GetIsAutoIncrement(), extensionColumn.GetDescription(), extensionColumn.GetReference()));
 						}
@@ -2899,7 +2899,7 @@ namespace ODataProvider
 			// A named table that yields no columns is an error, not an empty result.
 			if (table != null && columns.e() == 0)
 			{
-				throw ErrorFactory2.e("ConnectionException", "Unable to retrieve columns for table [{0}].", table == null ? "<NULL>" : table);
+				throw ErrorFactory2.Create("ConnectionException", "Unable to retrieve columns for table [{0}].", table == null ? "<NULL>" : table);
 			}
 
 			return columns.W();
@@ -2937,7 +2937,7 @@ namespace ODataProvider
 				{
 					foreach (EvdeFen.Sql.ForeignKeyInfo candidate in candidates)
 					{
-						if (StringHelper.sN(keyColumn.GetColumnName(), candidate.GetPkColumnName()) && StringHelper.sN(keyColumn.GetTableName(), candidate.GetPkTableName()))
+						if (StringHelper.EqualsIgnoreCase(keyColumn.GetColumnName(), candidate.GetPkColumnName()) && StringHelper.EqualsIgnoreCase(keyColumn.GetTableName(), candidate.GetPkTableName()))
 						{
 							exportedKeys.Y(candidate);
 						}
@@ -3344,7 +3344,7 @@ namespace ODataProvider
 			}
 			catch (Exception ex)
 			{
-				throw new CompileException("ConnectionException", ErrorFormatter.X(ex), ex);
+				throw new CompileException("ConnectionException", ErrorFormatter.GetMessage(ex), ex);
 			}
 			return scopes;
 		}
@@ -3357,14 +3357,14 @@ namespace ODataProvider
 			if (metadataAccess == null)
 			{
 				IDataAccess access = GetDataAccess();
-				if (!StringHelper.sN(ConnectionProperties.GetConnectionProperty("RealDB"), "TRUE") && !StringHelper.GD(settings.UserDefinedViews))
+				if (!StringHelper.EqualsIgnoreCase(ConnectionProperties.GetConnectionProperty("RealDB"), "TRUE") && !StringHelper.GD(settings.UserDefinedViews))
 				{
 					access = new ViewAwareDataAccess(this, access);
 					((ViewAwareDataAccess)access).AddSource(new DefinedView(this, settings.UserDefinedViews));
 				}
 				access = new LoggingDataAccess(access, this);
 
-				if (!StringHelper.sN(ConnectionProperties.GetConnectionProperty("RealDB"), "TRUE"))
+				if (!StringHelper.EqualsIgnoreCase(ConnectionProperties.GetConnectionProperty("RealDB"), "TRUE"))
 				{
 					if (this.GetBoolProperty("cachemetadata", false))
 					{
@@ -3438,7 +3438,7 @@ namespace ODataProvider
 				}
 				catch (Exception ex)
 				{
-					throw new CompileException("ParseReference", ErrorFactory2.c("Reference value is invalid."), ex);
+					throw new CompileException("ParseReference", ErrorFactory2.Format("Reference value is invalid."), ex);
 				}
 
 				SqlExpressionList expressionList = null;
@@ -3478,7 +3478,7 @@ namespace ODataProvider
 							// primary-key table cannot be known.
 							if (referencedTable == null)
 							{
-								throw new CompileException("ParseReference", ErrorFactory2.c("Reference value is invalid."));
+								throw new CompileException("ParseReference", ErrorFactory2.Format("Reference value is invalid."));
 							}
 
 							pkCatalog = referencedTable.GetCatalog();
@@ -3492,7 +3492,7 @@ namespace ODataProvider
 						EvdeFen.Sql.SqlTable referencedTable = ((EvdeFen.Sql.SqlGeneralColumn)item).GetTable();
 						if (referencedTable == null)
 						{
-							throw new CompileException("ParseReference", ErrorFactory2.c("Reference value is invalid."));
+							throw new CompileException("ParseReference", ErrorFactory2.Format("Reference value is invalid."));
 						}
 
 						pkCatalog = referencedTable.GetCatalog();
@@ -3568,7 +3568,7 @@ namespace ODataProvider
 			EnsureCacheKeyPropertyNames();
 			for (int index = 0; index < defaultCacheKeyProperties.Length; index++)
 			{
-				if (StringHelper.sN(defaultCacheKeyProperties[index], name))
+				if (StringHelper.EqualsIgnoreCase(defaultCacheKeyProperties[index], name))
 				{
 					return true;
 				}
@@ -3596,7 +3596,7 @@ namespace ODataProvider
 			{
 				for (int index = 0; index < values.Length; index++)
 				{
-					if (StringHelper.sN(values[index], value))
+					if (StringHelper.EqualsIgnoreCase(values[index], value))
 					{
 						return index;
 					}
@@ -3624,8 +3624,8 @@ namespace ODataProvider
 
 			public override EvdeFen.Sql.CatalogInfo[] GetCatalogs()
 			{
-				owner.WriteLog(LogMessages.O("Executing catalog query."), 2);
-				long started = ArrayHelper.O();
+				owner.WriteLog(LogMessages.Format("Executing catalog query."), 2);
+				long started = ArrayHelper.CurrentTimeMillis();
 				EvdeFen.Sql.CatalogInfo[] catalogs;
 				long finished;
 				try
@@ -3642,12 +3642,12 @@ namespace ODataProvider
 							catalogs = new EvdeFen.Sql.CatalogInfo[0];
 						}
 					}
-					finished = ArrayHelper.O();
+					finished = ArrayHelper.CurrentTimeMillis();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed catalog query,"),
+						LogMessages.Format("Executed catalog query,"),
 						" ",
-						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.Format("Success: {0} results ({1} ms).", new object[2]
 						{
 							(catalogs == null) ? 0 : catalogs.Length,
 							finished - started
@@ -3658,11 +3658,11 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed catalog query,"),
+						LogMessages.Format("Executed catalog query,"),
 						" ",
-						LogMessages.O("Error: {0}", new object[1]
+						LogMessages.Format("Error: {0}", new object[1]
 						{
-							StringHelper.WL(ex)
+							StringHelper.GetMessage(ex)
 						})
 					}), 1);
 					throw;
@@ -3673,11 +3673,11 @@ namespace ODataProvider
 
 			public override EvdeFen.Sql.SchemaInfo[] GetSchemas(string catalog)
 			{
-				owner.WriteLog(LogMessages.O("Executing schema query: [{0}].", new object[1]
+				owner.WriteLog(LogMessages.Format("Executing schema query: [{0}].", new object[1]
 				{
 					(catalog == null) ? "<NULL>" : catalog
 				}), 2);
-				long started = ArrayHelper.O();
+				long started = ArrayHelper.CurrentTimeMillis();
 				EvdeFen.Sql.SchemaInfo[] schemas;
 				long finished;
 				try
@@ -3720,15 +3720,15 @@ namespace ODataProvider
 							schemas = adjusted;
 						}
 					}
-					finished = ArrayHelper.O();
+					finished = ArrayHelper.CurrentTimeMillis();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed schema query: [{0}],", new object[1]
+						LogMessages.Format("Executed schema query: [{0}],", new object[1]
 						{
 							(catalog == null) ? "<NULL>" : catalog
 						}),
 						" ",
-						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.Format("Success: {0} results ({1} ms).", new object[2]
 						{
 							(schemas == null) ? 0 : schemas.Length,
 							finished - started
@@ -3739,14 +3739,14 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed schema query: [{0}],", new object[1]
+						LogMessages.Format("Executed schema query: [{0}],", new object[1]
 						{
 							(catalog == null) ? "<NULL>" : catalog
 						}),
 						" ",
-						LogMessages.O("Error: {0}", new object[1]
+						LogMessages.Format("Error: {0}", new object[1]
 						{
-							StringHelper.WL(ex)
+							StringHelper.GetMessage(ex)
 						})
 					}), 1);
 					throw;
@@ -3757,25 +3757,25 @@ namespace ODataProvider
 
 			public override EvdeFen.Sql.TableInfo[] GetTables(string catalog, string schema, string table)
 			{
-				owner.WriteLog(LogMessages.O("Executing table schema query: [{0}].", new object[1]
+				owner.WriteLog(LogMessages.Format("Executing table schema query: [{0}].", new object[1]
 				{
 					(table == null) ? "<NULL>" : table
 				}), 2);
-				long started = ArrayHelper.O();
+				long started = ArrayHelper.CurrentTimeMillis();
 				EvdeFen.Sql.TableInfo[] tables;
 				long finished;
 				try
 				{
 					tables = ListTableInfosCore(catalog, schema, table, null, TableListKind.A);
-					finished = ArrayHelper.O();
+					finished = ArrayHelper.CurrentTimeMillis();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed table schema query: Table: [{0}],", new object[1]
+						LogMessages.Format("Executed table schema query: Table: [{0}],", new object[1]
 						{
 							(table == null) ? "<NULL>" : table
 						}),
 						" ",
-						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.Format("Success: {0} results ({1} ms).", new object[2]
 						{
 							(tables == null) ? 0 : tables.Length,
 							finished - started
@@ -3786,14 +3786,14 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed table schema query: Table: [{0}],", new object[1]
+						LogMessages.Format("Executed table schema query: Table: [{0}],", new object[1]
 						{
 							(table == null) ? "<NULL>" : table
 						}),
 						" ",
-						LogMessages.O("Error: {0}", new object[1]
+						LogMessages.Format("Error: {0}", new object[1]
 						{
-							StringHelper.WL(ex)
+							StringHelper.GetMessage(ex)
 						})
 					}), 1);
 					throw;
@@ -3804,25 +3804,25 @@ namespace ODataProvider
 
 			public TableInfo[] ListTablesLogged(string catalog, string schema, string table, string[] tableTypes)
 			{
-				owner.WriteLog(LogMessages.O("Executing table schema query: [{0}].", new object[1]
+				owner.WriteLog(LogMessages.Format("Executing table schema query: [{0}].", new object[1]
 				{
 					(table == null) ? "<NULL>" : table
 				}), 2);
-				long started = ArrayHelper.O();
+				long started = ArrayHelper.CurrentTimeMillis();
 				EvdeFen.Sql.TableInfo[] tables;
 				long finished;
 				try
 				{
 					tables = ListTableInfosCore(catalog, schema, table, tableTypes, TableListKind.A);
-					finished = ArrayHelper.O();
+					finished = ArrayHelper.CurrentTimeMillis();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed table schema query: Table: [{0}],", new object[1]
+						LogMessages.Format("Executed table schema query: Table: [{0}],", new object[1]
 						{
 							(table == null) ? "<NULL>" : table
 						}),
 						" ",
-						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.Format("Success: {0} results ({1} ms).", new object[2]
 						{
 							(tables == null) ? 0 : tables.Length,
 							finished - started
@@ -3833,14 +3833,14 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed table schema query: Table: [{0}],", new object[1]
+						LogMessages.Format("Executed table schema query: Table: [{0}],", new object[1]
 						{
 							(table == null) ? "<NULL>" : table
 						}),
 						" ",
-						LogMessages.O("Error: {0}", new object[1]
+						LogMessages.Format("Error: {0}", new object[1]
 						{
-							StringHelper.WL(ex)
+							StringHelper.GetMessage(ex)
 						})
 					}), 1);
 					throw;
@@ -3851,11 +3851,11 @@ namespace ODataProvider
 
 			public override EvdeFen.Sql.TableInfo[] GetViews(string catalog, string schema, string view)
 			{
-				owner.WriteLog(LogMessages.O("Executing view schema query: [{0}].", new object[1]
+				owner.WriteLog(LogMessages.Format("Executing view schema query: [{0}].", new object[1]
 				{
 					(view == null) ? "<NULL>" : view
 				}), 2);
-				long started = ArrayHelper.O();
+				long started = ArrayHelper.CurrentTimeMillis();
 				EvdeFen.Sql.TableInfo[] views;
 				long finished;
 				try
@@ -3866,15 +3866,15 @@ namespace ODataProvider
 					string[] viewTypes = new string[1];
 					viewTypes[0] = "VIEW";
 					views = ListTableInfosCore(catalogName, schemaName, viewName, viewTypes, TableListKind.V);
-					finished = ArrayHelper.O();
+					finished = ArrayHelper.CurrentTimeMillis();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed view schema query: [{0}],", new object[1]
+						LogMessages.Format("Executed view schema query: [{0}],", new object[1]
 						{
 							(view == null) ? "<NULL>" : view
 						}),
 						" ",
-						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.Format("Success: {0} results ({1} ms).", new object[2]
 						{
 							(views == null) ? 0 : views.Length,
 							finished - started
@@ -3885,14 +3885,14 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed view schema query: [{0}],", new object[1]
+						LogMessages.Format("Executed view schema query: [{0}],", new object[1]
 						{
 							(view == null) ? "<NULL>" : view
 						}),
 						" ",
-						LogMessages.O("Error: {0}", new object[1]
+						LogMessages.Format("Error: {0}", new object[1]
 						{
-							StringHelper.WL(ex)
+							StringHelper.GetMessage(ex)
 						})
 					}), 1);
 					throw;
@@ -3903,11 +3903,11 @@ namespace ODataProvider
 
 			public override EvdeFen.Sql.ColumnInfo[] GetColumns(string catalog, string schema, string table)
 			{
-				owner.WriteLog(LogMessages.O("Executing column schema query: [{0}].", new object[1]
+				owner.WriteLog(LogMessages.Format("Executing column schema query: [{0}].", new object[1]
 				{
 					(table == null) ? "<NULL>" : table
 				}), 2);
-				long started = ArrayHelper.O();
+				long started = ArrayHelper.CurrentTimeMillis();
 				EvdeFen.Sql.ColumnInfo[] columns;
 				long finished;
 				try
@@ -3944,10 +3944,10 @@ namespace ODataProvider
 							}
 							if (upperCase)
 							{
-								catalogName = StringHelper.GT(catalogName);
-								schemaName = StringHelper.GT(schemaName);
-								tableName = StringHelper.GT(tableName);
-								columnName = StringHelper.GT(columnName);
+								catalogName = StringHelper.ToUpperCase(catalogName);
+								schemaName = StringHelper.ToUpperCase(schemaName);
+								tableName = StringHelper.ToUpperCase(tableName);
+								columnName = StringHelper.ToUpperCase(columnName);
 								changed = true;
 							}
 							if (fullMetadata)
@@ -3955,7 +3955,7 @@ namespace ODataProvider
 								if (index > 0)
 								{
 									EvdeFen.Sql.ColumnInfo previous = columns[index - 1];
-									if (!(StringHelper.sN(tableName, previous.GetTableName()) && StringHelper.sN(schemaName, previous.GetSchemaName()) && StringHelper.sN(catalogName, previous.GetCatalogName())))
+									if (!(StringHelper.EqualsIgnoreCase(tableName, previous.GetTableName()) && StringHelper.EqualsIgnoreCase(schemaName, previous.GetSchemaName()) && StringHelper.EqualsIgnoreCase(catalogName, previous.GetCatalogName())))
 									{
 										ordinalCounter = 0;
 									}
@@ -3975,15 +3975,15 @@ namespace ODataProvider
 							}
 						}
 					}
-					finished = ArrayHelper.O();
+					finished = ArrayHelper.CurrentTimeMillis();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed column schema query: [{0}],", new object[1]
+						LogMessages.Format("Executed column schema query: [{0}],", new object[1]
 						{
 							(table == null) ? "<NULL>" : table
 						}),
 						" ",
-						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.Format("Success: {0} results ({1} ms).", new object[2]
 						{
 							(columns == null) ? 0 : columns.Length,
 							finished - started
@@ -3994,14 +3994,14 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed column schema query: [{0}],", new object[1]
+						LogMessages.Format("Executed column schema query: [{0}],", new object[1]
 						{
 							(table == null) ? "<NULL>" : table
 						}),
 						" ",
-						LogMessages.O("Error: {0}", new object[1]
+						LogMessages.Format("Error: {0}", new object[1]
 						{
-							StringHelper.WL(ex)
+							StringHelper.GetMessage(ex)
 						})
 					}), 1);
 					throw;
@@ -4012,11 +4012,11 @@ namespace ODataProvider
 
 			public override EvdeFen.Sql.SpInfo[] GetProcedures(string catalog, string schema, string procedure)
 			{
-				owner.WriteLog(LogMessages.O("Executing procedure schema query: [{0}],", new object[1]
+				owner.WriteLog(LogMessages.Format("Executing procedure schema query: [{0}],", new object[1]
 				{
 					(procedure == null) ? "<NULL>" : procedure
 				}), 2);
-				long started = ArrayHelper.O();
+				long started = ArrayHelper.CurrentTimeMillis();
 				EvdeFen.Sql.SpInfo[] procedures;
 				long finished;
 				try
@@ -4049,9 +4049,9 @@ namespace ODataProvider
 								}
 								if (upperCase)
 								{
-									catalogName = StringHelper.GT(catalogName);
-									schemaName = StringHelper.GT(schemaName);
-									procedureName = StringHelper.GT(procedureName);
+									catalogName = StringHelper.ToUpperCase(catalogName);
+									schemaName = StringHelper.ToUpperCase(schemaName);
+									procedureName = StringHelper.ToUpperCase(procedureName);
 									changed = true;
 								}
 								if (changed)
@@ -4061,15 +4061,15 @@ namespace ODataProvider
 							}
 						}
 					}
-					finished = ArrayHelper.O();
+					finished = ArrayHelper.CurrentTimeMillis();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed procedure schema query: [{0}],", new object[1]
+						LogMessages.Format("Executed procedure schema query: [{0}],", new object[1]
 						{
 							(procedure == null) ? "<NULL>" : procedure
 						}),
 						" ",
-						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.Format("Success: {0} results ({1} ms).", new object[2]
 						{
 							(procedures == null) ? 0 : procedures.Length,
 							finished - started
@@ -4080,14 +4080,14 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed procedure schema query: [{0}],", new object[1]
+						LogMessages.Format("Executed procedure schema query: [{0}],", new object[1]
 						{
 							(procedure == null) ? "<NULL>" : procedure
 						}),
 						" ",
-						LogMessages.O("Error: {0}", new object[1]
+						LogMessages.Format("Error: {0}", new object[1]
 						{
-							StringHelper.WL(ex)
+							StringHelper.GetMessage(ex)
 						})
 					}), 1);
 					throw;
@@ -4098,11 +4098,11 @@ namespace ODataProvider
 
 			public override EvdeFen.Sql.SpParameterInfo[] GetProcedureParameters(string catalog, string schema, string procedure)
 			{
-				owner.WriteLog(LogMessages.O("Executing procedure parameters schema query: [{0}],", new object[1]
+				owner.WriteLog(LogMessages.Format("Executing procedure parameters schema query: [{0}],", new object[1]
 				{
 					(procedure == null) ? "<NULL>" : procedure
 				}), 2);
-				long started = ArrayHelper.O();
+				long started = ArrayHelper.CurrentTimeMillis();
 				EvdeFen.Sql.SpParameterInfo[] parameters;
 				long finished;
 				try
@@ -4136,10 +4136,10 @@ namespace ODataProvider
 								}
 								if (upperCase)
 								{
-									catalogName = StringHelper.GT(catalogName);
-									schemaName = StringHelper.GT(schemaName);
-									procedureName = StringHelper.GT(procedureName);
-									parameterName = StringHelper.GT(parameterName);
+									catalogName = StringHelper.ToUpperCase(catalogName);
+									schemaName = StringHelper.ToUpperCase(schemaName);
+									procedureName = StringHelper.ToUpperCase(procedureName);
+									parameterName = StringHelper.ToUpperCase(parameterName);
 									changed = true;
 								}
 								if (changed)
@@ -4149,15 +4149,15 @@ namespace ODataProvider
 							}
 						}
 					}
-					finished = ArrayHelper.O();
+					finished = ArrayHelper.CurrentTimeMillis();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed procedure parameters schema query: [{0}].", new object[1]
+						LogMessages.Format("Executed procedure parameters schema query: [{0}].", new object[1]
 						{
 							(procedure == null) ? "<NULL>" : procedure
 						}),
 						" ",
-						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.Format("Success: {0} results ({1} ms).", new object[2]
 						{
 							(parameters == null) ? 0 : parameters.Length,
 							finished - started
@@ -4168,14 +4168,14 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed procedure parameters schema query: [{0}].", new object[1]
+						LogMessages.Format("Executed procedure parameters schema query: [{0}].", new object[1]
 						{
 							(procedure == null) ? "<NULL>" : procedure
 						}),
 						" ",
-						LogMessages.O("Error: {0}", new object[1]
+						LogMessages.Format("Error: {0}", new object[1]
 						{
-							StringHelper.WL(ex)
+							StringHelper.GetMessage(ex)
 						})
 					}), 1);
 					throw;
@@ -4186,11 +4186,11 @@ namespace ODataProvider
 
 			public override IndexInfo[] GetIndexes(string catalog, string schema, string table)
 			{
-				owner.WriteLog(LogMessages.O("Executing indexes schema query: [{0}].", new object[1]
+				owner.WriteLog(LogMessages.Format("Executing indexes schema query: [{0}].", new object[1]
 				{
 					(table == null) ? "<NULL>" : table
 				}), 2);
-				long started = ArrayHelper.O();
+				long started = ArrayHelper.CurrentTimeMillis();
 				EvdeFen.Sql.IndexInfo[] indexes;
 				long finished;
 				try
@@ -4224,10 +4224,10 @@ namespace ODataProvider
 								}
 								if (upperCase)
 								{
-									catalogName = StringHelper.GT(catalogName);
-									schemaName = StringHelper.GT(schemaName);
-									tableName = StringHelper.GT(tableName);
-									columnName = StringHelper.GT(columnName);
+									catalogName = StringHelper.ToUpperCase(catalogName);
+									schemaName = StringHelper.ToUpperCase(schemaName);
+									tableName = StringHelper.ToUpperCase(tableName);
+									columnName = StringHelper.ToUpperCase(columnName);
 									changed = true;
 								}
 								if (changed)
@@ -4237,15 +4237,15 @@ namespace ODataProvider
 							}
 						}
 					}
-					finished = ArrayHelper.O();
+					finished = ArrayHelper.CurrentTimeMillis();
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed indexes schema query: [{0}],", new object[1]
+						LogMessages.Format("Executed indexes schema query: [{0}],", new object[1]
 						{
 							(table == null) ? "<NULL>" : table
 						}),
 						" ",
-						LogMessages.O("Success: {0} results ({1} ms).", new object[2]
+						LogMessages.Format("Success: {0} results ({1} ms).", new object[2]
 						{
 							(indexes == null) ? 0 : indexes.Length,
 							finished - started
@@ -4256,14 +4256,14 @@ namespace ODataProvider
 				{
 					owner.WriteLog(string.Concat(new string[3]
 					{
-						LogMessages.O("Executed indexes schema query: [{0}],", new object[1]
+						LogMessages.Format("Executed indexes schema query: [{0}],", new object[1]
 						{
 							(table == null) ? "<NULL>" : table
 						}),
 						" ",
-						LogMessages.O("Error: {0}", new object[1]
+						LogMessages.Format("Error: {0}", new object[1]
 						{
-							StringHelper.WL(ex)
+							StringHelper.GetMessage(ex)
 						})
 					}), 1);
 					throw;
@@ -4337,14 +4337,14 @@ namespace ODataProvider
 							// match the requested ones. When the option does not allow multiple
 							// catalogs or schemas, the connection defaults are used for the match
 							// instead.
-							if ((parts[0] == null || StringHelper.sN(parts[0], catalogToMatch)) && (parts[1] == null || StringHelper.sN(parts[1], schemaToMatch)))
+							if ((parts[0] == null || StringHelper.EqualsIgnoreCase(parts[0], catalogToMatch)) && (parts[1] == null || StringHelper.EqualsIgnoreCase(parts[1], schemaToMatch)))
 							{
 								// Missing catalog or schema parts are filled from the connection
 								// defaults, so a bare "Orders" becomes default catalog, default
 								// schema, "Orders".
 								parts[0] = (parts[0] == null) ? defaultCatalog : parts[0];
 								parts[1] = (parts[1] == null) ? defaultSchema : parts[1];
-								parts[2] = currentSettings.UpperCaseIdentifiers ? StringHelper.GT(parts[2]) : parts[2];
+								parts[2] = currentSettings.UpperCaseIdentifiers ? StringHelper.ToUpperCase(parts[2]) : parts[2];
 								configured.Y(new EvdeFen.Sql.TableInfo(parts[0], parts[1], parts[2], isTables ? "TABLE" : "VIEW", (EvdeFen.Sql.SchemaProperty[])null, (string)null, false, (string)null));
 							}
 						}
@@ -4413,12 +4413,12 @@ namespace ODataProvider
 						}
 						if (currentSettings.UpperCaseIdentifiers)
 						{
-							catalogName = StringHelper.GT(catalogName);
-							schemaName = StringHelper.GT(schemaName);
-							tableName = StringHelper.GT(tableName);
+							catalogName = StringHelper.ToUpperCase(catalogName);
+							schemaName = StringHelper.ToUpperCase(schemaName);
+							tableName = StringHelper.ToUpperCase(tableName);
 							changed = true;
 						}
-						if (currentSettings.ReturnViewsAsTables && kind == TableListKind.V && !StringHelper.sN(tableType, "TABLE"))
+						if (currentSettings.ReturnViewsAsTables && kind == TableListKind.V && !StringHelper.EqualsIgnoreCase(tableType, "TABLE"))
 						{
 							tableType = "TABLE";
 							changed = true;
@@ -4547,7 +4547,7 @@ namespace ODataProvider
 					{
 						// A value that cannot be parsed yields null rather than an exception, so
 						// callers fall back to their own defaults.
-						return new int?(StringHelper.ss(value, 0));
+						return new int?(StringHelper.ToInt(value, 0));
 					}
 					catch (Exception)
 					{
@@ -4563,7 +4563,7 @@ namespace ODataProvider
 				{
 					try
 					{
-						return new bool?(StringHelper.sh(value, false));
+						return new bool?(StringHelper.ToBool(value, false));
 					}
 					catch (Exception)
 					{
@@ -4579,7 +4579,7 @@ namespace ODataProvider
 				{
 					try
 					{
-						return new bool?(StringHelper.sh(value, false));
+						return new bool?(StringHelper.ToBool(value, false));
 					}
 					catch (Exception)
 					{

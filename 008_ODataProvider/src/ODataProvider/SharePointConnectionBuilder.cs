@@ -8,7 +8,7 @@ namespace ODataProvider
     public static void WriteBaseOptions(CommandArguments args, DocumentBatch client)
     {
       client.Js(ODataProvider.SharePointConnectionBuilder.AppendSubsite(args.DL("siteurl"), args.DL("_subsite")));
-      client.Jr((int)ODataProvider.BooleanParser.m(args.DL("timeout")));
+      client.Jr((int)ODataProvider.BooleanParser.ParseLong(args.DL("timeout")));
       client.JX(args.DL("user"));
       client.W(args.DL("password"));
       string ssoDomain = args.DL("ssodomain");
@@ -25,7 +25,7 @@ namespace ODataProvider
       {
         client.JP("SSODomain=" + ssoDomain);
       }
-      verbosity = ODataProvider.StringHelper.ss(args.DL("verbosity"), 0);
+      verbosity = ODataProvider.StringHelper.ToInt(args.DL("verbosity"), 0);
       try
       {
         client.JP("LogLevel=" + ODataProvider.SharePointConnectionBuilder.MapLogLevel(verbosity));
@@ -118,7 +118,7 @@ namespace ODataProvider
       skip = ODataProvider.StringHelper.GD(edition) || (!edition.Equals("sharepointonline") && !edition.Equals("online"));
       if (!skip)
       {
-        useSso = ODataProvider.StringHelper.sh(args.DL("usesso"), false);
+        useSso = ODataProvider.StringHelper.ToBool(args.DL("usesso"), false);
         skip = !useSso;
         if (!skip)
         {
@@ -144,7 +144,7 @@ namespace ODataProvider
       {
         client.s();
         client.b(args.DL("firewall_server"));
-        client.Y((int)ODataProvider.BooleanParser.m(args.DL("firewall_port")));
+        client.Y((int)ODataProvider.BooleanParser.ParseLong(args.DL("firewall_port")));
         client.c(args.DL("firewall_user"));
         client.i(args.DL("firewall_password"));
         firewallType = args.DL("firewall_type").ToUpper();
@@ -176,7 +176,7 @@ namespace ODataProvider
       {
         client.X();
         client.q(args.DL("proxy_server"));
-        client.P((int)ODataProvider.BooleanParser.m(args.DL("proxy_port")));
+        client.P((int)ODataProvider.BooleanParser.ParseLong(args.DL("proxy_port")));
         client.Z(args.DL("proxy_user"));
         client.u(args.DL("proxy_password"));
         client.a(ODataProvider.SharePointConnectionBuilder.GetProxySslType(args));
@@ -242,7 +242,7 @@ namespace ODataProvider
         skip = ODataProvider.StringHelper.GD(args.DL("proxy_auto"));
         if (!skip)
         {
-          proxyAuto = ODataProvider.StringHelper.sh(args.DL("proxy_auto"), false);
+          proxyAuto = ODataProvider.StringHelper.ToBool(args.DL("proxy_auto"), false);
           client.m(proxyAuto);
         }
       }
@@ -273,7 +273,7 @@ namespace ODataProvider
     public static void WriteOptionsPrefixed(CommandArguments args, DirectoryBatch client)
     {
       client.pq(ODataProvider.SharePointConnectionBuilder.AppendSubsite(args.DL("siteurl"), args.DL("_subsite")));
-      client.pu((int)ODataProvider.BooleanParser.m(args.DL("timeout")));
+      client.pu((int)ODataProvider.BooleanParser.ParseLong(args.DL("timeout")));
       client.pl(args.DL("user"));
       client.X(args.DL("password"));
       string ssoDomain = args.DL("ssodomain");
@@ -290,7 +290,7 @@ namespace ODataProvider
       {
         client.pv("SSODomain=" + ssoDomain);
       }
-      verbosity = ODataProvider.StringHelper.ss(args.DL("verbosity"), 0);
+      verbosity = ODataProvider.StringHelper.ToInt(args.DL("verbosity"), 0);
       try
       {
         client.pv("LogLevel=" + ODataProvider.SharePointConnectionBuilder.MapLogLevel(verbosity));
@@ -383,7 +383,7 @@ namespace ODataProvider
       skip = ODataProvider.StringHelper.GD(edition) || (!edition.Equals("sharepointonline") && !edition.Equals("online"));
       if (!skip)
       {
-        useSso = ODataProvider.StringHelper.sh(args.DL("usesso"), false);
+        useSso = ODataProvider.StringHelper.ToBool(args.DL("usesso"), false);
         skip = !useSso;
         if (!skip)
         {
@@ -409,7 +409,7 @@ namespace ODataProvider
       {
         client.s();
         client.Y(args.DL("firewall_server"));
-        client.u((int)ODataProvider.BooleanParser.m(args.DL("firewall_port")));
+        client.u((int)ODataProvider.BooleanParser.ParseLong(args.DL("firewall_port")));
         client.q(args.DL("firewall_user"));
         client.a(args.DL("firewall_password"));
         firewallType = args.DL("firewall_type").ToUpper();
@@ -441,7 +441,7 @@ namespace ODataProvider
       {
         client.c();
         client.pn(args.DL("proxy_server"));
-        client.pW((int)ODataProvider.BooleanParser.m(args.DL("proxy_port")));
+        client.pW((int)ODataProvider.BooleanParser.ParseLong(args.DL("proxy_port")));
         client.pY(args.DL("proxy_user"));
         client.pS(args.DL("proxy_password"));
         client.pB(ODataProvider.SharePointConnectionBuilder.GetProxySslType(args));
@@ -507,7 +507,7 @@ namespace ODataProvider
         skip = ODataProvider.StringHelper.GD(args.DL("proxy_auto"));
         if (!skip)
         {
-          proxyAuto = ODataProvider.StringHelper.sh(args.DL("proxy_auto"), false);
+          proxyAuto = ODataProvider.StringHelper.ToBool(args.DL("proxy_auto"), false);
           client.pp(proxyAuto);
         }
       }
@@ -538,7 +538,7 @@ namespace ODataProvider
     public static void WriteOptionsPublic(CommandArguments args, IOptionWriterPublic client)
     {
       client.Pg(ODataProvider.SharePointConnectionBuilder.AppendSubsite(args.DL("siteurl"), args.DL("_subsite")));
-      client.Pi((int)ODataProvider.BooleanParser.m(args.DL("timeout")));
+      client.Pi((int)ODataProvider.BooleanParser.ParseLong(args.DL("timeout")));
       client.PR(args.DL("user"));
       client.Pt(args.DL("password"));
       string ssoDomain = args.DL("ssodomain");
@@ -555,7 +555,7 @@ namespace ODataProvider
       {
         client.Pe("SSODomain=" + ssoDomain);
       }
-      verbosity = ODataProvider.StringHelper.ss(args.DL("verbosity"), 0);
+      verbosity = ODataProvider.StringHelper.ToInt(args.DL("verbosity"), 0);
       try
       {
         client.Pe("LogLevel=" + ODataProvider.SharePointConnectionBuilder.MapLogLevel(verbosity));
@@ -648,7 +648,7 @@ namespace ODataProvider
       skip = ODataProvider.StringHelper.GD(edition) || (!edition.Equals("sharepointonline") && !edition.Equals("online"));
       if (!skip)
       {
-        useSso = ODataProvider.StringHelper.sh(args.DL("usesso"), false);
+        useSso = ODataProvider.StringHelper.ToBool(args.DL("usesso"), false);
         skip = !useSso;
         if (!skip)
         {
@@ -674,7 +674,7 @@ namespace ODataProvider
       {
         client.Y();
         client.F(args.DL("firewall_server"));
-        client.O((int)ODataProvider.BooleanParser.m(args.DL("firewall_port")));
+        client.O((int)ODataProvider.BooleanParser.ParseLong(args.DL("firewall_port")));
         client.s(args.DL("firewall_user"));
         client.W(args.DL("firewall_password"));
         firewallType = args.DL("firewall_type").ToUpper();
@@ -706,7 +706,7 @@ namespace ODataProvider
       {
         client.h();
         client.PA(args.DL("proxy_server"));
-        client.PW((int)ODataProvider.BooleanParser.m(args.DL("proxy_port")));
+        client.PW((int)ODataProvider.BooleanParser.ParseLong(args.DL("proxy_port")));
         client.Ps(args.DL("proxy_user"));
         client.PF(args.DL("proxy_password"));
         client.PO(ODataProvider.SharePointConnectionBuilder.GetProxySslType(args));
@@ -772,7 +772,7 @@ namespace ODataProvider
         skip = ODataProvider.StringHelper.GD(args.DL("proxy_auto"));
         if (!skip)
         {
-          proxyAuto = ODataProvider.StringHelper.sh(args.DL("proxy_auto"), false);
+          proxyAuto = ODataProvider.StringHelper.ToBool(args.DL("proxy_auto"), false);
           client.Pm(proxyAuto);
         }
       }
@@ -804,7 +804,7 @@ namespace ODataProvider
     public static void WriteOptionsGc(CommandArguments args, IOptionWriterGc client)
     {
       client.Gy(ODataProvider.SharePointConnectionBuilder.AppendSubsite(args.DL("siteurl"), args.DL("_subsite")));
-      client.GQ((int)ODataProvider.BooleanParser.m(args.DL("timeout")));
+      client.GQ((int)ODataProvider.BooleanParser.ParseLong(args.DL("timeout")));
       client.Gt(args.DL("user"));
       client.GG(args.DL("password"));
       string ssoDomain = args.DL("ssodomain");
@@ -821,7 +821,7 @@ namespace ODataProvider
       {
         client.Gc("SSODomain=" + ssoDomain);
       }
-      verbosity = ODataProvider.StringHelper.ss(args.DL("verbosity"), 0);
+      verbosity = ODataProvider.StringHelper.ToInt(args.DL("verbosity"), 0);
       try
       {
         client.Gc("LogLevel=" + ODataProvider.SharePointConnectionBuilder.MapLogLevel(verbosity));
@@ -913,7 +913,7 @@ namespace ODataProvider
       skip = ODataProvider.StringHelper.GD(edition) || (!edition.Equals("sharepointonline") && !edition.Equals("online"));
       if (!skip)
       {
-        useSso = ODataProvider.StringHelper.sh(args.DL("usesso"), false);
+        useSso = ODataProvider.StringHelper.ToBool(args.DL("usesso"), false);
         skip = !useSso;
         if (!skip)
         {
@@ -939,7 +939,7 @@ namespace ODataProvider
       {
         client.q();
         client.j(args.DL("firewall_server"));
-        client.Z((int)ODataProvider.BooleanParser.m(args.DL("firewall_port")));
+        client.Z((int)ODataProvider.BooleanParser.ParseLong(args.DL("firewall_port")));
         client.GH(args.DL("firewall_user"));
         client.N(args.DL("firewall_password"));
         firewallType = args.DL("firewall_type").ToUpper();
@@ -971,7 +971,7 @@ namespace ODataProvider
       {
         client.h();
         client.Ge(args.DL("proxy_server"));
-        client.Gf((int)ODataProvider.BooleanParser.m(args.DL("proxy_port")));
+        client.Gf((int)ODataProvider.BooleanParser.ParseLong(args.DL("proxy_port")));
         client.Gw(args.DL("proxy_user"));
         client.GR(args.DL("proxy_password"));
         client.Gl(ODataProvider.SharePointConnectionBuilder.GetProxySslType(args));
@@ -1037,7 +1037,7 @@ namespace ODataProvider
         skip = ODataProvider.StringHelper.GD(args.DL("proxy_auto"));
         if (!skip)
         {
-          proxyAuto = ODataProvider.StringHelper.sh(args.DL("proxy_auto"), false);
+          proxyAuto = ODataProvider.StringHelper.ToBool(args.DL("proxy_auto"), false);
           client.Ga(proxyAuto);
         }
       }
@@ -1061,7 +1061,7 @@ namespace ODataProvider
       skip = ODataProvider.StringHelper.GD(useManagedApi);
       if (!skip)
       {
-        client.Gc("UseManagedSecurityAPI=" + ODataProvider.StringHelper.sh(useManagedApi, false));
+        client.Gc("UseManagedSecurityAPI=" + ODataProvider.StringHelper.ToBool(useManagedApi, false));
       }
       skip = args.DE("internalconfig") <= 0;
       if (!skip)
@@ -1076,7 +1076,7 @@ namespace ODataProvider
     public static void WriteOptionsBy(CommandArguments args, IOptionWriterBy client)
     {
       client.BJ(ODataProvider.SharePointConnectionBuilder.AppendSubsite(args.DL("siteurl"), args.DL("_subsite")));
-      client.Bv((int)ODataProvider.BooleanParser.m(args.DL("timeout")));
+      client.Bv((int)ODataProvider.BooleanParser.ParseLong(args.DL("timeout")));
       client.BS(args.DL("user"));
       client.BE(args.DL("password"));
       string ssoDomain = args.DL("ssodomain");
@@ -1092,7 +1092,7 @@ namespace ODataProvider
       {
         client.By("SSODomain=" + ssoDomain);
       }
-      verbosity = ODataProvider.StringHelper.ss(args.DL("verbosity"), 0);
+      verbosity = ODataProvider.StringHelper.ToInt(args.DL("verbosity"), 0);
       try
       {
         client.By("LogLevel=" + ODataProvider.SharePointConnectionBuilder.MapLogLevel(verbosity));
@@ -1185,7 +1185,7 @@ namespace ODataProvider
       skip = ODataProvider.StringHelper.GD(edition) || (!edition.Equals("sharepointonline") && !edition.Equals("online"));
       if (!skip)
       {
-        useSso = ODataProvider.StringHelper.sh(args.DL("usesso"), false);
+        useSso = ODataProvider.StringHelper.ToBool(args.DL("usesso"), false);
         skip = !useSso;
         if (!skip)
         {
@@ -1211,7 +1211,7 @@ namespace ODataProvider
       {
         client.a();
         client.Rz(args.DL("firewall_server"));
-        client.Bx((int)ODataProvider.BooleanParser.m(args.DL("firewall_port")));
+        client.Bx((int)ODataProvider.BooleanParser.ParseLong(args.DL("firewall_port")));
         client.BU(args.DL("firewall_user"));
         client.Bw(args.DL("firewall_password"));
         firewallType = args.DL("firewall_type").ToUpper();
@@ -1243,7 +1243,7 @@ namespace ODataProvider
       {
         client.c();
         client.BH(args.DL("proxy_server"));
-        client.BI((int)ODataProvider.BooleanParser.m(args.DL("proxy_port")));
+        client.BI((int)ODataProvider.BooleanParser.ParseLong(args.DL("proxy_port")));
         client.BD(args.DL("proxy_user"));
         client.BC(args.DL("proxy_password"));
         client.BQ(ODataProvider.SharePointConnectionBuilder.GetProxySslType(args));
@@ -1309,7 +1309,7 @@ namespace ODataProvider
         skip = ODataProvider.StringHelper.GD(args.DL("proxy_auto"));
         if (!skip)
         {
-          proxyAuto = ODataProvider.StringHelper.sh(args.DL("proxy_auto"), false);
+          proxyAuto = ODataProvider.StringHelper.ToBool(args.DL("proxy_auto"), false);
           client.BA(proxyAuto);
         }
       }
@@ -1331,7 +1331,7 @@ namespace ODataProvider
     public static void WriteOptionsJs(CommandArguments args, IOptionWriterJs client)
     {
       client.Z(ODataProvider.SharePointConnectionBuilder.AppendSubsite(args.DL("siteurl"), args.DL("_subsite")));
-      client.a((int)ODataProvider.BooleanParser.m(args.DL("timeout")));
+      client.a((int)ODataProvider.BooleanParser.ParseLong(args.DL("timeout")));
       client.Jr(args.DL("user"));
       client.c(args.DL("password"));
       string ssoDomain = args.DL("ssodomain");
@@ -1347,7 +1347,7 @@ namespace ODataProvider
       {
         client.Js("SSODomain=" + ssoDomain);
       }
-      verbosity = ODataProvider.StringHelper.ss(args.DL("verbosity"), 0);
+      verbosity = ODataProvider.StringHelper.ToInt(args.DL("verbosity"), 0);
       try
       {
         client.Js("LogLevel=" + ODataProvider.SharePointConnectionBuilder.MapLogLevel(verbosity));
@@ -1440,7 +1440,7 @@ namespace ODataProvider
       skip = ODataProvider.StringHelper.GD(edition) || (!edition.Equals("sharepointonline") && !edition.Equals("online"));
       if (!skip)
       {
-        useSso = ODataProvider.StringHelper.sh(args.DL("usesso"), false);
+        useSso = ODataProvider.StringHelper.ToBool(args.DL("usesso"), false);
         skip = !useSso;
         if (!skip)
         {
@@ -1466,7 +1466,7 @@ namespace ODataProvider
       {
         client.m();
         client.X(args.DL("firewall_server"));
-        client.i((int)ODataProvider.BooleanParser.m(args.DL("firewall_port")));
+        client.i((int)ODataProvider.BooleanParser.ParseLong(args.DL("firewall_port")));
         client.Y(args.DL("firewall_user"));
         client.b(args.DL("firewall_password"));
         firewallType = args.DL("firewall_type").ToUpper();
@@ -1498,7 +1498,7 @@ namespace ODataProvider
       {
         client.c();
         client.u(args.DL("proxy_server"));
-        client.m((int)ODataProvider.BooleanParser.m(args.DL("proxy_port")));
+        client.m((int)ODataProvider.BooleanParser.ParseLong(args.DL("proxy_port")));
         client.q(args.DL("proxy_user"));
         client.T(args.DL("proxy_password"));
         client.P(ODataProvider.SharePointConnectionBuilder.GetProxySslType(args));
@@ -1564,7 +1564,7 @@ namespace ODataProvider
         skip = ODataProvider.StringHelper.GD(args.DL("proxy_auto"));
         if (!skip)
         {
-          proxyAuto = ODataProvider.StringHelper.sh(args.DL("proxy_auto"), false);
+          proxyAuto = ODataProvider.StringHelper.ToBool(args.DL("proxy_auto"), false);
           client.W(proxyAuto);
         }
       }
@@ -1952,12 +1952,12 @@ namespace ODataProvider
         if (!check)
         {
           string[] parts = new string[6];
-          parts[0] = ODataProvider.TextHelper.a(value, 0, 4);
+          parts[0] = ODataProvider.TextHelper.Substring(value, 0, 4);
           parts[1] = "-";
-          parts[2] = ODataProvider.TextHelper.a(value, 4, 6);
+          parts[2] = ODataProvider.TextHelper.Substring(value, 4, 6);
           parts[3] = "-";
-          parts[4] = ODataProvider.TextHelper.a(value, 6, 8);
-          parts[5] = ODataProvider.TextHelper.a(value, 8);
+          parts[4] = ODataProvider.TextHelper.Substring(value, 6, 8);
+          parts[5] = ODataProvider.TextHelper.Substring(value, 8);
           value = string.Concat(parts);
         }
         try
@@ -2101,11 +2101,11 @@ namespace ODataProvider
         check = !itemUrl.ToLower().StartsWith("http://") && !itemUrl.ToLower().StartsWith("https://");
         if (!check)
         {
-          path = ODataProvider.StringHelper.GN(itemUrl);
+          path = ODataProvider.StringHelper.UrlDecode(itemUrl);
           upperPath = path.ToUpper();
           location = new DocumentLocation();
-          location.a = ODataProvider.TextHelper.a(path, upperPath.IndexOf(listName.ToUpper()) + listName.Length + 1);
-          location.q = ODataProvider.TextHelper.a(path, 0, upperPath.IndexOf(listName.ToUpper()));
+          location.a = ODataProvider.TextHelper.Substring(path, upperPath.IndexOf(listName.ToUpper()) + listName.Length + 1);
+          location.q = ODataProvider.TextHelper.Substring(path, 0, upperPath.IndexOf(listName.ToUpper()));
           location.I = listName;
         }
         else
@@ -2171,8 +2171,8 @@ namespace ODataProvider
     public static string FormatValue(string value, string dataType)
     {
       string text = value;
-      text = !ODataProvider.StringHelper.GD(text) ? ODataProvider.StringHelper.bW(text) : "";
-      int typeCode = ODataProvider.StringHelper.ss(dataType, 16);
+      text = !ODataProvider.StringHelper.GD(text) ? ODataProvider.StringHelper.EscapeXml(text) : "";
+      int typeCode = ODataProvider.StringHelper.ToInt(dataType, 16);
       string result;
       bool check = typeCode != 6 || ODataProvider.StringHelper.GD(text);
       if (!check)
@@ -2184,7 +2184,7 @@ namespace ODataProvider
         check = !(typeCode == 3);
         if (!check)
         {
-          text = ODataProvider.StringHelper.sh(text, false) ? "1" : "0";
+          text = ODataProvider.StringHelper.ToBool(text, false) ? "1" : "0";
         }
       }
       result = text;
@@ -2192,7 +2192,7 @@ namespace ODataProvider
     }
     public static void ThrowUnlessIgnorable(Exception error)
     {
-      string message = ODataProvider.StringHelper.WL(error);
+      string message = ODataProvider.StringHelper.GetMessage(error);
       bool ignorable = ODataProvider.StringHelper.GD(message) || message.Contains("0x82000006") || message.Contains("0x80070002") || message.Contains("0x80131600");
       if (!ignorable)
       {
@@ -2228,28 +2228,28 @@ namespace ODataProvider
     {
       string sslType = args.LQ("proxy_ssltype", 0);
       int result;
-      bool check = !ODataProvider.StringHelper.sN(sslType, "auto");
+      bool check = !ODataProvider.StringHelper.EqualsIgnoreCase(sslType, "auto");
       if (!check)
       {
         result = 0;
       }
       else
       {
-        check = !ODataProvider.StringHelper.sN(sslType, "always");
+        check = !ODataProvider.StringHelper.EqualsIgnoreCase(sslType, "always");
         if (!check)
         {
           result = 1;
         }
         else
         {
-          check = !ODataProvider.StringHelper.sN(sslType, "never");
+          check = !ODataProvider.StringHelper.EqualsIgnoreCase(sslType, "never");
           if (!check)
           {
             result = 2;
           }
           else
           {
-            check = !ODataProvider.StringHelper.sN(sslType, "tunnel");
+            check = !ODataProvider.StringHelper.EqualsIgnoreCase(sslType, "tunnel");
             if (!check)
             {
               result = 3;
@@ -2266,28 +2266,28 @@ namespace ODataProvider
     public static string MapColumnType(string dataType)
     {
       string result;
-      bool check = !ODataProvider.StringHelper.sN("string", dataType) && !ODataProvider.StringHelper.sN("varchar", dataType);
+      bool check = !ODataProvider.StringHelper.EqualsIgnoreCase("string", dataType) && !ODataProvider.StringHelper.EqualsIgnoreCase("varchar", dataType);
       if (!check)
       {
         result = "Text";
       }
       else
       {
-        check = !ODataProvider.StringHelper.sN("decimal", dataType) && !ODataProvider.StringHelper.sN("double", dataType) && !ODataProvider.StringHelper.sN("float", dataType);
+        check = !ODataProvider.StringHelper.EqualsIgnoreCase("decimal", dataType) && !ODataProvider.StringHelper.EqualsIgnoreCase("double", dataType) && !ODataProvider.StringHelper.EqualsIgnoreCase("float", dataType);
         if (!check)
         {
           result = "Number";
         }
         else
         {
-          check = !ODataProvider.StringHelper.sN("datetime", dataType);
+          check = !ODataProvider.StringHelper.EqualsIgnoreCase("datetime", dataType);
           if (!check)
           {
             result = "DateTime";
           }
           else
           {
-            check = !ODataProvider.StringHelper.sN("url", dataType);
+            check = !ODataProvider.StringHelper.EqualsIgnoreCase("url", dataType);
             if (!check)
             {
               result = "URL";
@@ -2311,12 +2311,12 @@ namespace ODataProvider
       }
       else
       {
-        first = ODataProvider.StringHelper.GT(ODataProvider.TextHelper.a(value, 0, 1));
+        first = ODataProvider.StringHelper.ToUpperCase(ODataProvider.TextHelper.Substring(value, 0, 1));
         rest = "";
         check = value.Length <= 1;
         if (!check)
         {
-          rest = ODataProvider.StringHelper.GO(ODataProvider.TextHelper.a(value, 1));
+          rest = ODataProvider.StringHelper.ToLowerCase(ODataProvider.TextHelper.Substring(value, 1));
         }
         result = first + rest;
       }

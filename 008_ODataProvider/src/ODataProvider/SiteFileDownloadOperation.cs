@@ -22,7 +22,7 @@ namespace ODataProvider{
 
 			fileName = request.DL("file");
 			string b = TrimTrailingSlash(request.DL("url"));
-			this.remoteUrl = StringHelper.Uo(UrlFormat, new string[]
+			this.remoteUrl = StringHelper.Format(UrlFormat, new string[]
 			{
 				b,
 				StringHelper.Gm(this.GetSitePath(b) + this.GetRelativePath(request.DL("remotefile"), b))
@@ -58,7 +58,7 @@ namespace ODataProvider{
 		private string GetRelativePath(string a, string b)
 		{
 			string text = a;
-			bool flag = !StringHelper.u(a, LK.Uo.u, true) && !StringHelper.u(a, "\\", true);
+			bool flag = !StringHelper.StartsWith(a, PathConstants.Separators.Slash, true) && !StringHelper.StartsWith(a, "\\", true);
 			string result;
 			if (!flag)
 			{
@@ -72,7 +72,7 @@ namespace ODataProvider{
 					flag = StringHelper.jW(a, b, true);
 					if (flag)
 					{
-						text = StringHelper.jk(a.ToLower(), b.ToLower(), "");
+						text = StringHelper.Replace(a.ToLower(), b.ToLower(), "");
 					}
 					else
 					{
@@ -85,8 +85,8 @@ namespace ODataProvider{
 			}
 			else
 			{
-				text = StringHelper.jk(text, "\\", "/");
-				flag = StringHelper.u(text, "/", false);
+				text = StringHelper.Replace(text, "\\", "/");
+				flag = StringHelper.StartsWith(text, "/", false);
 				if (!flag)
 				{
 					text = "/" + text;

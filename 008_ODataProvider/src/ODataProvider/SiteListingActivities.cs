@@ -20,9 +20,9 @@ internal class ListGroupsActivity : ConnectionCommandBase, IDirectoryListener {
 			// progress.
 			this.batch = new DirectoryBatch((IDirectoryListener) this);
 			SharePointConnectionBuilder.WriteOptionsPrefixed(args, this.batch);
-			bool skipPlatformClient = !StringHelper.b();
+			bool skipPlatformClient = !StringHelper.IsGoogleAppEngine();
 			if (!skipPlatformClient) {
-				StringHelper.UL(args, null);
+				StringHelper.ApplyCertificateFilter(args, null);
 				this.batch.pv("UsePlatformHTTPClient=true");
 			}
 			// Clears groups collected by an earlier Execute on the same instance. Without this, a
@@ -53,7 +53,7 @@ internal class ListGroupsActivity : ConnectionCommandBase, IDirectoryListener {
 			}
 		}
 		public string GetInfoXml() {
-			string info = "<mirorel:info desc='Lists all the groups on a SharePoint site or the groups associated with a specified user.'>" + DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias) + SharePointConnectionBuilder.FullInputsSchema + "<input name=username            desc='The login name of the user to return groups for.'/><input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />" + "<input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>" + "<output name=defaultlogin \t    desc='The user name of the default user for the group. This value should be in the format: DOMAIN\\username.' />" + "<output name=description        desc='A description of the group.' />" + "<output name=id                 desc='A unique Id for the group. This is assigned by SharePoint and will be populated after calling the ListGroups method.' />" + "<output name=name               desc='The name of the group.' />" + "<output name=ownerlogin         desc='The user name of the owner of the group. This value should be in the format: DOMAIN\\username.' />" + "<output name=ownertype          desc='The type of owner. User or group.' />" + "</mirorel:info>";
+			string info = "<mirorel:info desc='Lists all the groups on a SharePoint site or the groups associated with a specified user.'>" + DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias) + SharePointConnectionBuilder.FullInputsSchema + "<input name=username            desc='The login name of the user to return groups for.'/><input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />" + "<input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>" + "<output name=defaultlogin \t    desc='The user name of the default user for the group. This value should be in the format: DOMAIN\\username.' />" + "<output name=description        desc='A description of the group.' />" + "<output name=id                 desc='A unique Id for the group. This is assigned by SharePoint and will be populated after calling the ListGroups method.' />" + "<output name=name               desc='The name of the group.' />" + "<output name=ownerlogin         desc='The user name of the owner of the group. This value should be in the format: DOMAIN\\username.' />" + "<output name=ownertype          desc='The type of owner. User or group.' />" + "</mirorel:info>";
 			return info;
 		}
 		private void WriteGroup(GroupInfo group) {
@@ -79,7 +79,7 @@ internal class ListGroupsActivity : ConnectionCommandBase, IDirectoryListener {
 		/// </summary>
 		public void ApplyFileData(byte[] certificate, string subject, string issuer, string status, bool[] accept) {
 			try {
-				accept[0] = CertificateFilter.F(context, certificate, accept[0]);
+				accept[0] = CertificateFilter.AcceptsCertificate(context, certificate, accept[0]);
 			}
 			catch(System.Exception) {
 				accept[0] = false;
@@ -136,7 +136,7 @@ internal class ListSiteListsActivity : ConnectionCommandBase, IJsonBulkWriter {
 			string info;
 			string[] parts = new string[6];
 			parts[0] = "<mirorel:info desc='Lists all the lists on a SharePoint site.'>";
-			parts[1] = DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias);
+			parts[1] = DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias);
 			parts[2] = SharePointConnectionBuilder.FullInputsSchema;
 			// The listtype values come from the template names plus "ALL", which is added at the
 			// start of the next part. The description header, template names and closing outputs
@@ -155,9 +155,9 @@ internal class ListSiteListsActivity : ConnectionCommandBase, IJsonBulkWriter {
 			this.listType = args.DL("listtype");
 			this.writer = new IOptionWriterGc((IJsonBulkWriter) this);
 			SharePointConnectionBuilder.WriteOptionsGc(args, this.writer);
-			bool skipPlatformClient = !StringHelper.b();
+			bool skipPlatformClient = !StringHelper.IsGoogleAppEngine();
 			if (!skipPlatformClient) {
-				StringHelper.UL(args, null);
+				StringHelper.ApplyCertificateFilter(args, null);
 				this.writer.Gc("UsePlatformHTTPClient=true");
 			}
 			// Hidden lists are requested too. Whether they are reported is left to the mask and
@@ -188,7 +188,7 @@ internal class ListSiteListsActivity : ConnectionCommandBase, IJsonBulkWriter {
 		/// </summary>
 		public void WriteBulkFlagged(byte[] certificate, string subject, string issuer, string status, bool[] accept) {
 			try {
-				accept[0] = CertificateFilter.F(context, certificate, accept[0]);
+				accept[0] = CertificateFilter.AcceptsCertificate(context, certificate, accept[0]);
 			}
 			catch(System.Exception) {
 				accept[0] = false;
@@ -339,21 +339,21 @@ internal class ObjectPermissionsActivity : ConnectionCommandBase, IPermissionCal
 		private IOptionWriterJs writer;
 		private CommandArguments context;
 		public string GetInfoXml() {
-			string info = "<mirorel:info desc='Lists the permissions on a SharePoint site for the specify the list or site.'>" + DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias) + SharePointConnectionBuilder.FullInputsSchema + "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />" + "<input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>" + "<input name=objectname            desc='A string that contains the name of the list or site.' />" + "<input name=objecttype            desc='A string that specifies either List or Web.' />" + "<output name=memberid             desc='The ID of the permission.' />" + "<output name=mask                 desc='A 32-bit integer in 0x00000000 format that represents a Microsoft.SharePoint.SPRights value and defines the permission. Use the pipe symbol (|) in C# or Or in Microsoft Visual Basic to delimit values when creating a custom permission mask that combines permissions.'/>" + "<output name=memberisuser         desc='Indicate whether it is the permission for user.' />" + "<output name=memberglobal       desc='Indicate whether it is the permission for group.' />" + "<output name=rolename             desc='A string that contains the name of the site group, the name of the cross-site group, or the user name (DOMAIN\\User_Alias) of the user to whom the permission applies.' />" + "</mirorel:info>";
+			string info = "<mirorel:info desc='Lists the permissions on a SharePoint site for the specify the list or site.'>" + DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias) + SharePointConnectionBuilder.FullInputsSchema + "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />" + "<input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>" + "<input name=objectname            desc='A string that contains the name of the list or site.' />" + "<input name=objecttype            desc='A string that specifies either List or Web.' />" + "<output name=memberid             desc='The ID of the permission.' />" + "<output name=mask                 desc='A 32-bit integer in 0x00000000 format that represents a Microsoft.SharePoint.SPRights value and defines the permission. Use the pipe symbol (|) in C# or Or in Microsoft Visual Basic to delimit values when creating a custom permission mask that combines permissions.'/>" + "<output name=memberisuser         desc='Indicate whether it is the permission for user.' />" + "<output name=memberglobal       desc='Indicate whether it is the permission for group.' />" + "<output name=rolename             desc='A string that contains the name of the site group, the name of the cross-site group, or the user name (DOMAIN\\User_Alias) of the user to whom the permission applies.' />" + "</mirorel:info>";
 			return info;
 		}
 		public void Execute(CommandArguments args) {
 			this.context = args;
 			string objectName = args.DL("objectName");
 			string objectType = args.DL("objectType");
-			// objectType must match "web" or "list" according to sN. Any other value, including an
+			// objectType must match "web" or "list" according to EqualsIgnoreCase. Any other value, including an
 			// empty one, fails before a writer is created.
-			bool ok = StringHelper.sN("web", objectType) || StringHelper.sN("list", objectType);
+			bool ok = StringHelper.EqualsIgnoreCase("web", objectType) || StringHelper.EqualsIgnoreCase("list", objectType);
 			if (!ok) {
 				throw ErrorMessages.CreateError("SharePointException", "An ObjectType value must be one of web/list.", new object[0]);
 			}
 			// An object name is required only for lists. A web request may leave it empty.
-			ok = !StringHelper.GD(objectName) || !StringHelper.sN("list", objectType);
+			ok = !StringHelper.GD(objectName) || !StringHelper.EqualsIgnoreCase("list", objectType);
 			if (!ok) {
 				throw ErrorMessages.CreateError("SharePointException", "An ObjectName must be specified when the ObjectType is list.", new object[0]);
 			}
@@ -402,7 +402,7 @@ internal class ObjectPermissionsActivity : ConnectionCommandBase, IPermissionCal
 		/// </summary>
 		public void ApplyFileData(byte[] certificate, string subject, string issuer, string status, bool[] accept) {
 			try {
-				accept[0] = CertificateFilter.F(this.context, certificate, accept[0]);
+				accept[0] = CertificateFilter.AcceptsCertificate(this.context, certificate, accept[0]);
 			}
 			catch(System.Exception) {
 				accept[0] = false;

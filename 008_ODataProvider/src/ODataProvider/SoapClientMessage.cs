@@ -35,7 +35,7 @@ namespace ODataProvider
 
 		public string GetResponseText()
 		{
-			return ByteUtils.JY(this.hm());
+			return ByteUtils.ToText(this.hm());
 		}
 
 		protected internal override string ResolveAttribute(IParameterSource parameter)
@@ -70,7 +70,7 @@ namespace ODataProvider
 			}
 			else if (parameter.r("SOAPResponse") && parameter.m())
 			{
-				return ByteUtils.JY(this.Im());
+				return ByteUtils.ToText(this.Im());
 			}
 			else if (parameter.r("MethodAttributes"))
 			{
@@ -175,7 +175,7 @@ namespace ODataProvider
 		public string GetRequestText()
 		{
 			byte[] data = this.Im();
-			return ByteUtils.JY((data.Length != 0) ? data : this.hm());
+			return ByteUtils.ToText((data.Length != 0) ? data : this.hm());
 		}
 
 		public void SetResultFormat(int format)
@@ -380,7 +380,7 @@ namespace ODataProvider
 							}
 							break;
 						case 2:
-							this.GN(MimeContext.l);
+							this.GN(MimeContext.EmptyBytes);
 							this.xmlParser.FlushAndReset();
 							this.SetParamCount(0);
 							this.Gs(4);
@@ -405,7 +405,7 @@ namespace ODataProvider
 								}
 								throw sendError;
 							}
-							this.GN(MimeContext.l);
+							this.GN(MimeContext.EmptyBytes);
 							break;
 						case 5:
 							this.ReadResponse();
@@ -414,7 +414,7 @@ namespace ODataProvider
 					}
 					catch (DirectoryException ex)
 					{
-						this.GN(MimeContext.l);
+						this.GN(MimeContext.EmptyBytes);
 						this.N(ex);
 					}
 				}
@@ -455,7 +455,7 @@ namespace ODataProvider
 			for (int i = 0; i < this.GetParameterList().a(); i++)
 			{
 				NamespaceEntry entry = (NamespaceEntry)this.GetParameterList().O(i);
-				if (ByteUtils.Hv(envelopeNamespace, entry.O()))
+				if (ByteUtils.EqualsIgnoreCase(envelopeNamespace, entry.O()))
 				{
 					return entry.W();
 				}
@@ -478,15 +478,15 @@ namespace ODataProvider
 			{
 				throw new DirectoryException(172, "No method URI. Please specify a valid MethodURI.");
 			}
-			if (ByteUtils.sr(this.hN()))
+			if (ByteUtils.IsNullOrEmpty(this.hN()))
 			{
 				this.GI(this.GetContentType());
 			}
 			string prefix = this.GetEnvelopePrefix();
 			string envelopeNamespace = this.GetEnvelopeNamespace();
 			ByteBuffer2 buffer = new ByteBuffer2();
-			buffer.q("UTF-8");
-			buffer.r("<?xml version=\"1.0\" encoding=\"utf-8\"?>");
+			buffer.SetEncoding("UTF-8");
+			buffer.AppendText("<?xml version=\"1.0\" encoding=\"utf-8\"?>");
 			string[] array = new string[7];
 			array[0] = "<";
 			array[1] = prefix;
@@ -495,7 +495,7 @@ namespace ODataProvider
 			array[4] = "=\"";
 			array[5] = envelopeNamespace;
 			array[6] = "\"";
-			buffer.r(string.Concat(array));
+			buffer.AppendText(string.Concat(array));
 			if (this.encodingStyle.Length > 0)
 			{
 				array = new string[7];
@@ -506,7 +506,7 @@ namespace ODataProvider
 				array[4] = "=\"";
 				array[5] = this.encodingStyle;
 				array[6] = "\"";
-				buffer.r(string.Concat(array));
+				buffer.AppendText(string.Concat(array));
 			}
 			for (int i = 0; i < this.xmlParser.GetNamespaceCount(); i++)
 			{
@@ -519,10 +519,10 @@ namespace ODataProvider
 					array[2] = "=\"";
 					array[3] = entry.O();
 					array[4] = "\"";
-					buffer.r(string.Concat(array));
+					buffer.AppendText(string.Concat(array));
 				}
 			}
-			buffer.r(">");
+			buffer.AppendText(">");
 			if (this.headerXml.Length > 0)
 			{
 				array = new string[7];
@@ -533,32 +533,32 @@ namespace ODataProvider
 				array[4] = "</";
 				array[5] = prefix;
 				array[6] = ":Header>";
-				buffer.r(string.Concat(array));
+				buffer.AppendText(string.Concat(array));
 			}
-			buffer.r("<" + prefix + ":Body><");
+			buffer.AppendText("<" + prefix + ":Body><");
 			if (this.methodNamespacePrefix.Length > 0)
 			{
-				buffer.r(this.methodNamespacePrefix + ":");
+				buffer.AppendText(this.methodNamespacePrefix + ":");
 			}
-			buffer.r(this.methodName);
+			buffer.AppendText(this.methodName);
 			if (this.methodUri.Length > 0)
 			{
-				buffer.r(" xmlns");
+				buffer.AppendText(" xmlns");
 				if (this.methodNamespacePrefix.Length > 0)
 				{
-					buffer.r(":" + this.methodNamespacePrefix);
+					buffer.AppendText(":" + this.methodNamespacePrefix);
 				}
-				buffer.r("=\"" + this.methodUri + "\"");
+				buffer.AppendText("=\"" + this.methodUri + "\"");
 			}
 			if (this.methodAttributes != null && this.methodAttributes.Length > 0)
 			{
 				if (!this.methodAttributes.StartsWith(" "))
 				{
-					buffer.r(" ");
+					buffer.AppendText(" ");
 				}
-				buffer.r(this.methodAttributes);
+				buffer.AppendText(this.methodAttributes);
 			}
-			buffer.r(">");
+			buffer.AppendText(">");
 			for (int i = 0; i < this.parameters.a(); i++)
 			{
 				SoapParameter parameter = (SoapParameter)this.parameters.N(i);
@@ -582,17 +582,17 @@ namespace ODataProvider
 						}
 						attributes = " " + attributes;
 					}
-					buffer.r("<" + name + attributes + ">");
+					buffer.AppendText("<" + name + attributes + ">");
 					int length = parameter.V();
 					if (length == 0)
 					{
-						buffer.r("");
+						buffer.AppendText("");
 					}
 					else if (this.resultFormat == 0)
 					{
 						string value = parameter.Y();
 						value = SoapClientMessage.EscapeXml(value, false);
-						buffer.r(value);
+						buffer.AppendText(value);
 					}
 					else
 					{
@@ -601,25 +601,25 @@ namespace ODataProvider
 						while (remaining > 0)
 						{
 							int chunk = (remaining > 65536) ? 65536 : remaining;
-							buffer.W(parameter.N(offset, chunk));
+							buffer.Append(parameter.N(offset, chunk));
 							remaining -= chunk;
 							offset += chunk;
 						}
 					}
-					buffer.r("</" + name + ">");
+					buffer.AppendText("</" + name + ">");
 				}
 			}
 			if (this.methodNamespacePrefix.Length > 0)
 			{
-				buffer.r("</" + this.methodNamespacePrefix + ":");
+				buffer.AppendText("</" + this.methodNamespacePrefix + ":");
 			}
 			else
 			{
-				buffer.r("</");
+				buffer.AppendText("</");
 			}
-			buffer.r(this.methodName + "></" + prefix + ":Body>");
-			buffer.r("</" + prefix + ":Envelope>");
-			this.GN(buffer.V());
+			buffer.AppendText(this.methodName + "></" + prefix + ":Body>");
+			buffer.AppendText("</" + prefix + ":Envelope>");
+			this.GN(buffer.ToArray());
 		}
 
 		protected internal void LoadRequestDocument()

@@ -52,13 +52,13 @@ namespace ODataProvider
         protected internal override void ThrowInvalidIndex(int a)
         {
             object[] args = new object[] { a };
-            throw new CompileException("SqlException", ErrorFactory2.c("Invalid procedure index [{0}].", args));
+            throw new CompileException("SqlException", ErrorFactory2.Format("Invalid procedure index [{0}].", args));
         }
 
         protected internal override void ThrowInvalidName(string a)
         {
             object[] args = new object[] { a };
-            throw new CompileException("SqlException", ErrorFactory2.c("Invalid procedure name '{0}'", args));
+            throw new CompileException("SqlException", ErrorFactory2.Format("Invalid procedure name '{0}'", args));
         }
 
         /// <summary>
@@ -91,19 +91,19 @@ namespace ODataProvider
         /// </summary>
         protected internal override string GetPropertyValue(SpInfo a, string b)
         {
-            if (StringHelper.sN("CatalogName", b))
+            if (StringHelper.EqualsIgnoreCase("CatalogName", b))
             {
                 return a.GetCatalogName();
             }
-            if (StringHelper.sN("SchemaName", b))
+            if (StringHelper.EqualsIgnoreCase("SchemaName", b))
             {
                 return a.GetSchemaName();
             }
-            if (StringHelper.sN("ProcedureName", b))
+            if (StringHelper.EqualsIgnoreCase("ProcedureName", b))
             {
                 return a.GetProcedureName();
             }
-            if (StringHelper.sN("ProcedureType", b))
+            if (StringHelper.EqualsIgnoreCase("ProcedureType", b))
             {
                 return a.GetProcedureType();
             }

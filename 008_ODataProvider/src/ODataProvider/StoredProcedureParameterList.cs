@@ -48,11 +48,11 @@ namespace ODataProvider
                 for (int i = 0; i < this.e(); i++)
                 {
                     SpParameterInfo info = this.h(i);
-                    if (!(StringHelper.GD(a) || TextHelper.e(a, info.GetProcedureName())))
+                    if (!(StringHelper.GD(a) || TextHelper.EqualsIgnoreCase(a, info.GetProcedureName())))
                     {
                         continue;
                     }
-                    if ((b != null) && TextHelper.e(b, info.GetParameterName()))
+                    if ((b != null) && TextHelper.EqualsIgnoreCase(b, info.GetParameterName()))
                     {
                         return i;
                     }
@@ -148,23 +148,23 @@ namespace ODataProvider
         /// </summary>
         protected internal override string GetPropertyValue(SpParameterInfo a, string b)
         {
-            if (StringHelper.sN("CatalogName", b))
+            if (StringHelper.EqualsIgnoreCase("CatalogName", b))
             {
                 return a.GetCatalogName();
             }
-            if (StringHelper.sN("SchemaName", b))
+            if (StringHelper.EqualsIgnoreCase("SchemaName", b))
             {
                 return a.GetSchemaName();
             }
-            if (StringHelper.sN("ProcedureName", b))
+            if (StringHelper.EqualsIgnoreCase("ProcedureName", b))
             {
                 return a.GetProcedureName();
             }
-            if (StringHelper.sN("ColumnName", b))
+            if (StringHelper.EqualsIgnoreCase("ColumnName", b))
             {
                 return a.GetParameterName();
             }
-            if (StringHelper.sN("Direction", b))
+            if (StringHelper.EqualsIgnoreCase("Direction", b))
             {
                 return $"{a.GetParamType()}";
             }
@@ -190,10 +190,10 @@ namespace ODataProvider
             if (this.e() > 0)
             {
                 object[] args = new object[] { a, this.GetProcedureName2(0) };
-                throw new CompileException("SqlException", ErrorFactory2.c("Invalid parameter index [{0}] for procedure '{1}'.", args));
+                throw new CompileException("SqlException", ErrorFactory2.Format("Invalid parameter index [{0}] for procedure '{1}'.", args));
             }
             object[] objArray2 = new object[] { a };
-            throw new CompileException("SqlException", ErrorFactory2.c("Invalid parameter index [{0}].", objArray2));
+            throw new CompileException("SqlException", ErrorFactory2.Format("Invalid parameter index [{0}].", objArray2));
         }
 
         protected internal override void ThrowInvalidName(string a)
@@ -201,10 +201,10 @@ namespace ODataProvider
             if (this.e() > 0)
             {
                 object[] args = new object[] { a, this.GetProcedureName2(0) };
-                throw new CompileException("SqlException", ErrorFactory2.c("Invalid parameter name '{0}' for procedure '{1}'", args));
+                throw new CompileException("SqlException", ErrorFactory2.Format("Invalid parameter name '{0}' for procedure '{1}'", args));
             }
             object[] objArray2 = new object[] { a };
-            throw new CompileException("SqlException", ErrorFactory2.c("Invalid parameter name '{0}'.", objArray2));
+            throw new CompileException("SqlException", ErrorFactory2.Format("Invalid parameter name '{0}'.", objArray2));
         }
     }
 }

@@ -14,7 +14,7 @@ namespace ODataProvider
 		/// not, the name it stands for (escapes removed, backslash escapes the next character) is
 		/// written to the builder, if one is given.
 		/// </summary>
-		public static bool eU(string filter, System.Text.StringBuilder name)
+		public static bool IsLikePattern(string filter, System.Text.StringBuilder name)
 		{
 			if (filter == null) return true;
 			System.Text.StringBuilder literal = new System.Text.StringBuilder();
@@ -45,19 +45,19 @@ namespace ODataProvider
 		public static bool isEmpty(string text) { return string.IsNullOrEmpty(text); }
 
 		/// <summary>Whether two texts are equal, case ignored.</summary>
-		public static bool sN(string first, string second) { return string.Equals(first, second, StringComparison.OrdinalIgnoreCase); }
+		public static bool EqualsIgnoreCase(string first, string second) { return string.Equals(first, second, StringComparison.OrdinalIgnoreCase); }
 
 		/// <summary>Whether two texts are equal, case ignored.</summary>
-		public static bool EqualsIgnoreCase(string first, string second) { return sN(first, second); }
+		public static bool equalsIgnoreCase(string first, string second) { return EqualsIgnoreCase(first, second); }
 
-		/// <summary>Whether two texts are equal, case ignored.</summary>
-		public static bool equalsIgnoreCase(string first, string second) { return sN(first, second); }
+		/// <summary>Whether two texts are equal, case ignored (the name the OEM key check of SharePointConnection calls).</summary>
+		public static bool sN(string first, string second) { return EqualsIgnoreCase(first, second); }
 
 		/// <summary>The name in the form names are kept in: lower case ("" for null).</summary>
-		public static string GO(string name) { return name == null ? "" : name.ToLowerInvariant(); }
+		public static string ToLowerCase(string name) { return name == null ? "" : name.ToLowerInvariant(); }
 
 		/// <summary>The text as a boolean ("true", "1", "yes", "on"; case ignored), or the default when it is empty.</summary>
-		public static bool sh(string text, bool defaultValue)
+		public static bool ToBool(string text, bool defaultValue)
 		{
 			if (string.IsNullOrEmpty(text)) return defaultValue;
 			string value = text.Trim().ToLowerInvariant();
@@ -67,35 +67,32 @@ namespace ODataProvider
 		}
 
 		/// <summary>The text as an integer, or the default when it is none.</summary>
-		public static int ss(string text, int defaultValue)
+		public static int ToInt(string text, int defaultValue)
 		{
 			int value;
 			return int.TryParse((text ?? "").Trim(), out value) ? value : defaultValue;
 		}
 
 		/// <summary>The format with its {n} places filled from the values.</summary>
-		public static string Uo(string format, string[] values) { return string.Format(format, (object[])values); }
+		public static string Format(string format, string[] values) { return string.Format(format, (object[])values); }
 
 		/// <summary>The text with the XML special characters escaped.</summary>
-		public static string bW(string text) { return SecurityElement.Escape(text ?? ""); }
+		public static string EscapeXml(string text) { return SecurityElement.Escape(text ?? ""); }
 
 		/// <summary>The text with the XML special characters escaped.</summary>
-		public static string escapeXml(string text) { return bW(text); }
+		public static string escapeXml(string text) { return EscapeXml(text); }
 
 		/// <summary>The text, or the default when it is empty.</summary>
-		public static string sB(string text, string defaultValue) { return string.IsNullOrEmpty(text) ? defaultValue : text; }
+		public static string IfEmpty(string text, string defaultValue) { return string.IsNullOrEmpty(text) ? defaultValue : text; }
 
 		/// <summary>The text with every occurrence of the old text replaced.</summary>
-		public static string jk(string text, string oldText, string newText) { return text == null ? null : text.Replace(oldText, newText ?? ""); }
-
-		/// <summary>The text URL-encoded.</summary>
-		public static string GI(string text) { return Uri.EscapeDataString(text ?? ""); }
+		public static string Replace(string text, string oldText, string newText) { return text == null ? null : text.Replace(oldText, newText ?? ""); }
 
 		/// <summary>The message of the exception.</summary>
-		public static string WL(Exception error) { return error == null ? "" : error.Message; }
+		public static string GetMessage(Exception error) { return error == null ? "" : error.Message; }
 
 		/// <summary>The format with two values filled in.</summary>
-		public static string Uo(string format, object first, object second) { return string.Format(format, first, second); }
+		public static string Format(string format, object first, object second) { return string.Format(format, first, second); }
 
 		/// <summary>The path of a folder within a location.</summary>
 		public static string G(string location, string folder, bool unused) { return GD(location) ? folder : System.IO.Path.Combine(location, folder); }
@@ -106,14 +103,8 @@ namespace ODataProvider
 		/// <summary>The folder of a file path ("" when it has none).</summary>
 		public static string Y(string path) { return GD(path) ? "" : (System.IO.Path.GetDirectoryName(path) ?? ""); }
 
-		/// <summary>The key a connection setting is kept under: the name in lower case ("" for null).</summary>
-		public static string Gs(string name) { return GO(name); }
-
-		/// <summary>Whether two texts are equal, case ignored.</summary>
-		public static bool sr(string first, string second) { return sN(first, second); }
-
 		/// <summary>The upper-case form of an identifier (null stays null).</summary>
-		public static string GT(string text) { return text == null ? null : text.ToUpperInvariant(); }
+		public static string ToUpperCase(string text) { return text == null ? null : text.ToUpperInvariant(); }
 
 		/// <summary>The scheme of a location ("file" of "file://c:/data", "http" of a URL), lower case; "" when it has none.</summary>
 		public static string Wm(string location)
@@ -138,7 +129,7 @@ namespace ODataProvider
 		public static bool j(string path) { return !GD(path) && (System.IO.Directory.Exists(path) || System.IO.File.Exists(path)); }
 
 		/// <summary>Creates the folder (and the folders above it).</summary>
-		public static void u(string path) { System.IO.Directory.CreateDirectory(path); }
+		public static void CreateDirectory(string path) { System.IO.Directory.CreateDirectory(path); }
 
 		/// <summary>The path of a location without a closing separator.</summary>
 		public static string Gb(string path) { return path == null ? null : path.TrimEnd('/', '\\'); }
@@ -161,12 +152,12 @@ namespace ODataProvider
 		/// <summary>The position of a text in a list, case ignored; -1 when it is not there.</summary>
 		public static int sM(string[] list, string text)
 		{
-			if (list != null) for (int index = 0; index < list.Length; index++) if (sN(list[index], text)) return index;
+			if (list != null) for (int index = 0; index < list.Length; index++) if (EqualsIgnoreCase(list[index], text)) return index;
 			return -1;
 		}
 
 		/// <summary>Whether a list holds the text, case ignored.</summary>
-		public static bool sc(string[] list, string text) { return sM(list, text) > -1; }
+		public static bool ContainsIgnoreCase(string[] list, string text) { return sM(list, text) > -1; }
 
 		/// <summary>The number as text.</summary>
 		public static string Gj(int value) { return value.ToString(System.Globalization.CultureInfo.InvariantCulture); }
@@ -185,11 +176,11 @@ namespace ODataProvider
 		/// <summary>The parts of a text between the separators, trimmed and without empty ones as asked.</summary>
 		public static string[] i(string text, bool trim, char separator, bool skipEmpty, bool unused)
 		{
-			return b(text, trim, separator.ToString(), skipEmpty);
+			return Split(text, trim, separator.ToString(), skipEmpty);
 		}
 
 		/// <summary>The parts of a text between the separators, trimmed and without empty ones as asked.</summary>
-		public static string[] b(string text, bool trim, string separator, bool skipEmpty)
+		public static string[] Split(string text, bool trim, string separator, bool skipEmpty)
 		{
 			System.Collections.Generic.List<string> parts = new System.Collections.Generic.List<string>();
 			if (text != null)
@@ -204,7 +195,7 @@ namespace ODataProvider
 		/// <summary>The value of a secret setting hidden ("********"); other settings unchanged.</summary>
 		public static string jS(string name, string value, string[] secretNames)
 		{
-			if (sN(name, "password") || sM(secretNames, name) > -1) return GD(value) ? value : "********";
+			if (EqualsIgnoreCase(name, "password") || sM(secretNames, name) > -1) return GD(value) ? value : "********";
 			return value;
 		}
 
@@ -232,38 +223,32 @@ namespace ODataProvider
 		public static string[] sZ(string text, string separator) { return text.Split(new string[] { separator }, StringSplitOptions.None); }
 
 		/// <summary>A name read from XML, its _xHHHH_ escapes (characters an XML name cannot hold) decoded.</summary>
-		public static string Gz(string name) { return System.Xml.XmlConvert.DecodeName(name); }
+		public static string DecodeXmlName(string name) { return System.Xml.XmlConvert.DecodeName(name); }
 	}
 
 	/// <summary>More text helpers of the part.</summary>
 	internal static partial class TextHelper
 	{
 		/// <summary>Whether the text is null or empty.</summary>
-		public static bool a(string text) { return string.IsNullOrEmpty(text); }
+		public static bool IsNullOrEmpty(string text) { return string.IsNullOrEmpty(text); }
 
 		/// <summary>The builder's text from the start up to the end.</summary>
-		public static string b(CamlStringBuilder text, int start, int end) { return text.ToString().Substring(start, end - start); }
+		public static string Substring(CamlStringBuilder text, int start, int end) { return text.ToString().Substring(start, end - start); }
 
 		/// <summary>The text split at each separator.</summary>
-		public static string[] G(string text, string separator) { return (text ?? "").Split(new string[] { separator }, StringSplitOptions.None); }
+		public static string[] Split(string text, string separator) { return (text ?? "").Split(new string[] { separator }, StringSplitOptions.None); }
 
 		/// <summary>The text from the start, under the name the list item listing (ListItemsActivity) calls.</summary>
 		public static string substring(string text, int start) { return text.Substring(start); }
 
 		/// <summary>Whether two texts are equal, case ignored.</summary>
-		public static bool e(string first, string second) { return string.Equals(first, second, StringComparison.OrdinalIgnoreCase); }
+		public static bool equalsIgnoreCase(string first, string second) { return EqualsIgnoreCase(first, second); }
 
 		/// <summary>Whether two texts are equal, case ignored.</summary>
-		public static bool equalsIgnoreCase(string first, string second) { return e(first, second); }
-
-		/// <summary>Whether two texts are equal, case ignored.</summary>
-		public static bool EqualsIgnoreCase(string first, string second) { return e(first, second); }
-
-		/// <summary>The part of the text from start up to (not including) end.</summary>
-		public static string a(string text, int start, int end) { return text.Substring(start, end - start); }
+		public static bool EqualsIgnoreCase(string first, string second) { return string.Equals(first, second, StringComparison.OrdinalIgnoreCase); }
 
 		/// <summary>The text of the builder from start on.</summary>
-		public static string b(CamlStringBuilder text, int start) { return text.ToString().Substring(start); }
+		public static string Substring(CamlStringBuilder text, int start) { return text.ToString().Substring(start); }
 	}
 
 	/// <summary>The provider's SQL options (DbOptions), as the connections configure them.</summary>

@@ -260,7 +260,7 @@ namespace ODataProvider
 				}
 				else
 				{
-					throw new Exception(StringHelper.Uo("Unable to retrieve the column information of '{0}' table from '{1}' cache provider.", new string[] { objSourceTable.GetName(), this.Provider.UD() }));
+					throw new Exception(StringHelper.Format("Unable to retrieve the column information of '{0}' table from '{1}' cache provider.", new string[] { objSourceTable.GetName(), this.Provider.UD() }));
 				}
 			}
 			return saCachedColumns;
@@ -395,7 +395,7 @@ namespace ODataProvider
 				// into a table that lacks the column.
 				if (!objBulkInfo.b(2))
 				{
-					throw ErrorFactory2.e("", "Unable to cache data. The table schema has been modified.");
+					throw ErrorFactory2.Create("", "Unable to cache data. The table schema has been modified.");
 				}
 				try
 				{
@@ -410,7 +410,7 @@ namespace ODataProvider
 				{
 					if ((null != (this.Logger)))
 					{
-						this.Logger.Log(DatabaseProviderBase.f, "", "Unable to add the column [{0}] to the schema. {1}", new string[] { objColumnInfo.GetColumnAlias(), StringHelper.WL(objEx) });
+						this.Logger.Log(DatabaseProviderBase.f, "", "Unable to add the column [{0}] to the schema. {1}", new string[] { objColumnInfo.GetColumnAlias(), StringHelper.GetMessage(objEx) });
 					}
 					throw;
 				}
@@ -451,7 +451,7 @@ namespace ODataProvider
 					{
 						if ((null != (this.Logger)))
 						{
-							this.Logger.Log(DatabaseProviderBase.f, "", "Unable to modify the column [{0}] from the schema. {1}", new string[] { objDiffInfo.C.GetColumnAlias(), StringHelper.WL(objEx) });
+							this.Logger.Log(DatabaseProviderBase.f, "", "Unable to modify the column [{0}] from the schema. {1}", new string[] { objDiffInfo.C.GetColumnAlias(), StringHelper.GetMessage(objEx) });
 						}
 						throw;
 					}
@@ -487,7 +487,7 @@ namespace ODataProvider
 						{
 							if ((null != (this.Logger)))
 							{
-								this.Logger.Log(DatabaseProviderBase.f, "", "Unable to modify the column [{0}] data type from the schema. {1}", new string[] { objDiffInfo.C.GetColumnAlias(), StringHelper.WL(objEx) });
+								this.Logger.Log(DatabaseProviderBase.f, "", "Unable to modify the column [{0}] data type from the schema. {1}", new string[] { objDiffInfo.C.GetColumnAlias(), StringHelper.GetMessage(objEx) });
 							}
 							throw;
 						}
@@ -521,7 +521,7 @@ namespace ODataProvider
 						{
 							if ((null != (this.Logger)))
 							{
-								this.Logger.Log(DatabaseProviderBase.f, "", "Unable to modify the column [{0}] size from the schema. {1}", new string[] { objDiffInfo.C.GetColumnAlias(), StringHelper.WL(objEx) });
+								this.Logger.Log(DatabaseProviderBase.f, "", "Unable to modify the column [{0}] size from the schema. {1}", new string[] { objDiffInfo.C.GetColumnAlias(), StringHelper.GetMessage(objEx) });
 							}
 							throw;
 						}
@@ -557,7 +557,7 @@ namespace ODataProvider
 					{
 						if ((null != (this.Logger)))
 						{
-							this.Logger.Log(DatabaseProviderBase.f, "", "Unable to drop the column [{0}] from the schema. {1}", new string[] { objExtraDiffInfo.GetColumnAlias(), StringHelper.WL(objEx) });
+							this.Logger.Log(DatabaseProviderBase.f, "", "Unable to drop the column [{0}] from the schema. {1}", new string[] { objExtraDiffInfo.GetColumnAlias(), StringHelper.GetMessage(objEx) });
 						}
 						throw;
 					}
@@ -973,7 +973,7 @@ namespace ODataProvider
 			{
 				if(!objBulkInfo.b(2))
 				{
-					throw ErrorFactory2.e("", "Unable to cache data. The table schema has been modified.");
+					throw ErrorFactory2.Create("", "Unable to cache data. The table schema has been modified.");
 				}
 				objCloneCacheList.Y(objColumnInfo);
 			}

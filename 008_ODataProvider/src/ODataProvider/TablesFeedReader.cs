@@ -110,7 +110,7 @@ namespace ODataProvider
          }
 
          // The error is stored rather than thrown, and it is raised later by FlushEntries.
-         exception = ErrorFactory2.e("500", "Invalid markup. Expected xml or json, but instead found [{0}].", this.PayloadFormat);
+         exception = ErrorFactory2.Create("500", "Invalid markup. Expected xml or json, but instead found [{0}].", this.PayloadFormat);
       }
 
       public string GetFeedMarkup()
@@ -183,7 +183,7 @@ namespace ODataProvider
             {
                throw (CompileException)exception;
             }
-            throw new CompileException("TablesReader", StringHelper.WL(exception));
+            throw new CompileException("TablesReader", StringHelper.GetMessage(exception));
          }
 
          // The entry built by ReadFeed is added here unless OnStartElement found a collection with
@@ -265,7 +265,7 @@ namespace ODataProvider
                {
                   throw (CompileException)exception;
                }
-               throw new CompileException("TablesReader", StringHelper.WL(exception));
+               throw new CompileException("TablesReader", StringHelper.GetMessage(exception));
             }
          }
       }
@@ -293,8 +293,8 @@ namespace ODataProvider
             ValueList<BuilderState> rcr = reader.GetItems();
 
             this.tablex = new TableEntry();
-            this.tablex.Name = rcr.G() == 0 ? TextHelper.a(this.ServiceRoot, this.ServiceRoot.LastIndexOf('/') + 1) : rcr.Cy(0).Dk("name");
-            this.tablex.Url = (this.ServiceRoot.EndsWith("/") ? TextHelper.a(this.ServiceRoot, 0, this.ServiceRoot.Length - 1) : this.ServiceRoot);
+            this.tablex.Name = rcr.G() == 0 ? TextHelper.Substring(this.ServiceRoot, this.ServiceRoot.LastIndexOf('/') + 1) : rcr.Cy(0).Dk("name");
+            this.tablex.Url = (this.ServiceRoot.EndsWith("/") ? TextHelper.Substring(this.ServiceRoot, 0, this.ServiceRoot.Length - 1) : this.ServiceRoot);
             // table_format is 2 only when the root element was an entry, so a single entry is
             // reported as a Singleton.
             this.tablex.Kind = (this.table_format == 2 ? "Singleton" : "EntitySet");
@@ -466,7 +466,7 @@ namespace ODataProvider
             {
                // The path is popped only while no error is pending. After an exception the path
                // stays out of step, but every later event is ignored anyway.
-               xmlcurrentpath = TextHelper.a(xmlcurrentpath, 0, xmlcurrentpath.LastIndexOf('/'));
+               xmlcurrentpath = TextHelper.Substring(xmlcurrentpath, 0, xmlcurrentpath.LastIndexOf('/'));
             }
          }
          catch (Exception ex)
@@ -515,29 +515,29 @@ namespace ODataProvider
                TableEntry tbl = tables.s();
                if (xmlcurrentpath.ToLower().Equals("/json/value/name") || xmlcurrentpath.ToLower().Equals("/json/value/tablename"))
                {
-                  tbl.Name = StringHelper.sL(this.text, true);
+                  tbl.Name = StringHelper.DecodeXmlReferences(this.text, true);
                }
                else if (xmlcurrentpath.ToLower().Equals("/json/value/title"))
                {
-                  tbl.Title = StringHelper.sL(this.text, true);
+                  tbl.Title = StringHelper.DecodeXmlReferences(this.text, true);
                }
                else if (xmlcurrentpath.ToLower().Equals("/json/value/kind"))
                {
-                  tbl.Kind = StringHelper.sL(this.text, true);
+                  tbl.Kind = StringHelper.DecodeXmlReferences(this.text, true);
                }
                else if (xmlcurrentpath.ToLower().Equals("/json/value/url"))
                {
-                  string href = StringHelper.sL(this.text, true);
+                  string href = StringHelper.DecodeXmlReferences(this.text, true);
                   if (!href.StartsWith("http"))
                      href = ServiceRoot + href;
-                  tbl.Url = StringHelper.sL(href, true);
+                  tbl.Url = StringHelper.DecodeXmlReferences(href, true);
                }
             }
             else if ((xmlcurrentpath.ToLower().Equals("/json/d/entitysets") ||
                   xmlcurrentpath.ToLower().Equals("/json/entitysets")) && s.Equals(""))
             {
                TableEntry tbl = tables.s();
-               tbl.Name = StringHelper.sL(this.text, true);
+               tbl.Name = StringHelper.DecodeXmlReferences(this.text, true);
                tbl.Url = this.ServiceRoot + tbl.Name;
             }
 
@@ -545,7 +545,7 @@ namespace ODataProvider
             // the path on the array.
             if (this.exception == null && !s.Equals(""))
             {
-               xmlcurrentpath = TextHelper.a(xmlcurrentpath, 0, xmlcurrentpath.LastIndexOf('/'));
+               xmlcurrentpath = TextHelper.Substring(xmlcurrentpath, 0, xmlcurrentpath.LastIndexOf('/'));
             }
          }
          catch (Exception ex)
@@ -562,7 +562,7 @@ namespace ODataProvider
          {
             if (exception == null)
             {
-               s2 = StringHelper.bE(s2);
+               s2 = StringHelper.DecodeXmlEntities(s2);
                this.Context.LD(s1, s2);
             }
          }
@@ -578,7 +578,7 @@ namespace ODataProvider
          {
             if (exception == null)
             {
-               s2 = StringHelper.bE(s2);
+               s2 = StringHelper.DecodeXmlEntities(s2);
                this.Context.Ug(s1, s2, cnt);
             }
          }
@@ -644,7 +644,7 @@ namespace ODataProvider
          // Everything after the first colon is kept, so "atom:feed" becomes "feed". A name with no
          // colon is returned unchanged.
          if (ptagname.IndexOf(':') != -1)
-            tagname = TextHelper.a(ptagname, ptagname.IndexOf(':') + 1);
+            tagname = TextHelper.Substring(ptagname, ptagname.IndexOf(':') + 1);
          return tagname;
       }
 

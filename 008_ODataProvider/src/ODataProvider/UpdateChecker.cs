@@ -29,7 +29,7 @@ namespace ODataProvider
 		private static readonly string NETSKEY = "CHECK_KEY_PLACEHOLDER";
 		private static readonly int ALLOWED_QUERY_COUNT = 10;
 		/// <summary>
-		/// Interval between checks, in the units returned by ArrayHelper.O().
+		/// Interval between checks, in the units returned by ArrayHelper.CurrentTimeMillis().
 		/// </summary>
 		private static readonly int UPDATE_INTERVAL = 300000;
 		
@@ -83,7 +83,7 @@ namespace ODataProvider
 				if (!shouldCheck()) {
 					return;
 				}
-				lastCheckTime = ArrayHelper.O();
+				lastCheckTime = ArrayHelper.CurrentTimeMillis();
 
 				// An overflowed count is reported as long.MaxValue rather than as a negative
 				// number.
@@ -111,7 +111,7 @@ namespace ODataProvider
 			if (dataConnection != null) {
 				try {
 					// An unreadable property leaves telemetry on, through the fallback below.
-					return !StringHelper.sh(dataConnection.GetConnectionProperty("DisableTelemetry"), false);
+					return !StringHelper.ToBool(dataConnection.GetConnectionProperty("DisableTelemetry"), false);
 				}
 				catch (Exception) {
 				}
@@ -122,7 +122,7 @@ namespace ODataProvider
 		private bool shouldCheck() {
 			// Due when no check has run yet or when UPDATE_INTERVAL or more has passed since the
 			// last one.
-			if (lastCheckTime <= -1 || !(ArrayHelper.O() - lastCheckTime < UPDATE_INTERVAL)) {
+			if (lastCheckTime <= -1 || !(ArrayHelper.CurrentTimeMillis() - lastCheckTime < UPDATE_INTERVAL)) {
 				return true;
 			}
 			return false;
@@ -141,7 +141,7 @@ namespace ODataProvider
 				httpManager.f(settings.Retries);
 				// With auto-detect on, the explicit proxy settings are ignored; the firewall
 				// settings still apply.
-				bool raiseErrors = StringHelper.sN(settings.ProxyAutoDetect, "true");
+				bool raiseErrors = StringHelper.EqualsIgnoreCase(settings.ProxyAutoDetect, "true");
 				if (raiseErrors) {
 					httpManager.xn("RaiseProxyReadErrors=false");
 					httpManager.xg(true);
@@ -149,22 +149,22 @@ namespace ODataProvider
 					if (!StringHelper.GD(settings.ProxyServer)) {
 						httpManager.k(settings.ProxyServer, settings.ProxyPort);
 						if (!StringHelper.GD(settings.ProxyAuthScheme)) {
-							if (StringHelper.sN(settings.ProxyAuthScheme, "basic")) {
+							if (StringHelper.EqualsIgnoreCase(settings.ProxyAuthScheme, "basic")) {
 								httpManager.xx(0);
 							}
-							else if (StringHelper.sN(settings.ProxyAuthScheme, "digest")) {
+							else if (StringHelper.EqualsIgnoreCase(settings.ProxyAuthScheme, "digest")) {
 								httpManager.xx(1);
 							}
-							else if (StringHelper.sN(settings.ProxyAuthScheme, "proprietary")) {
+							else if (StringHelper.EqualsIgnoreCase(settings.ProxyAuthScheme, "proprietary")) {
 								httpManager.xx(2);
 							}
-							else if (StringHelper.sN(settings.ProxyAuthScheme, "none")) {
+							else if (StringHelper.EqualsIgnoreCase(settings.ProxyAuthScheme, "none")) {
 								httpManager.xx(3);
 							}
-							else if (StringHelper.sN(settings.ProxyAuthScheme, "ntlm")) {
+							else if (StringHelper.EqualsIgnoreCase(settings.ProxyAuthScheme, "ntlm")) {
 								httpManager.xx(4);
 							}
-							else if (StringHelper.sN(settings.ProxyAuthScheme, "negotiate")) {
+							else if (StringHelper.EqualsIgnoreCase(settings.ProxyAuthScheme, "negotiate")) {
 								httpManager.xx(5);
 							}
 						}
@@ -175,16 +175,16 @@ namespace ODataProvider
 							httpManager.xU(settings.ProxyPassword);
 						}
 						if (!StringHelper.GD(settings.ProxySslType)) {
-							if (StringHelper.sN(settings.ProxySslType, "auto")) {
+							if (StringHelper.EqualsIgnoreCase(settings.ProxySslType, "auto")) {
 								httpManager.xL(0);
 							}
-							else if (StringHelper.sN(settings.ProxySslType, "always")) {
+							else if (StringHelper.EqualsIgnoreCase(settings.ProxySslType, "always")) {
 								httpManager.xL(1);
 							}
-							else if (StringHelper.sN(settings.ProxySslType, "never")) {
+							else if (StringHelper.EqualsIgnoreCase(settings.ProxySslType, "never")) {
 								httpManager.xL(2);
 							}
-							else if (StringHelper.sN(settings.ProxySslType, "tunnel")) {
+							else if (StringHelper.EqualsIgnoreCase(settings.ProxySslType, "tunnel")) {
 								httpManager.xL(3);
 							}
 						}
@@ -205,16 +205,16 @@ namespace ODataProvider
 					if (!StringHelper.GD(settings.FirewallPassword)) {
 						httpManager.J(settings.FirewallPassword);
 					}
-					if (StringHelper.sN(settings.FirewallType, "none")) {
+					if (StringHelper.EqualsIgnoreCase(settings.FirewallType, "none")) {
 						httpManager.D(0);
 					}
-					else if (StringHelper.sN(settings.FirewallType, "tunnel")) {
+					else if (StringHelper.EqualsIgnoreCase(settings.FirewallType, "tunnel")) {
 						httpManager.D(1);
 					}
-					else if (StringHelper.sN(settings.FirewallType, "socks4")) {
+					else if (StringHelper.EqualsIgnoreCase(settings.FirewallType, "socks4")) {
 						httpManager.D(2);
 					}
-					else if (StringHelper.sN(settings.FirewallType, "socks5")) {
+					else if (StringHelper.EqualsIgnoreCase(settings.FirewallType, "socks5")) {
 						httpManager.D(3);
 					}
 				}
@@ -287,7 +287,7 @@ namespace ODataProvider
 					data = new byte[1 + sendData.Length];
 					// The leading version byte lets the receiver tell message formats apart.
 					data[0] = MESSAGE_VERSION;
-					ArrayHelper.t(sendData, 0, data, 1, sendData.Length);
+					ArrayHelper.Copy(sendData, 0, data, 1, sendData.Length);
 				}
 				catch (Exception) {
 				}
@@ -329,7 +329,7 @@ namespace ODataProvider
 
 			/* ProxyPort */
 			try {
-				ret.ProxyPort = StringHelper.ss(dataConnection.GetConnectionProperty("ProxyPort"), -1);
+				ret.ProxyPort = StringHelper.ToInt(dataConnection.GetConnectionProperty("ProxyPort"), -1);
 			}
 			catch (Exception) {
 			}
@@ -378,7 +378,7 @@ namespace ODataProvider
 			
 			/* FirewallPort */
 			try {
-				ret.FirewallPort = StringHelper.ss(dataConnection.GetConnectionProperty("FirewallPort"), -1);
+				ret.FirewallPort = StringHelper.ToInt(dataConnection.GetConnectionProperty("FirewallPort"), -1);
 			}
 			catch (Exception) {
 			}
@@ -486,7 +486,7 @@ namespace ODataProvider
 					byte[] strbytes = StringHelper.Ug(keyText, "utf-8");
 					// The key text is cut or zero-padded to 16 bytes, which are read as four
 					// little-endian words.
-					ArrayHelper.t(strbytes, 0, tmpKey, 0, strbytes.Length < 16 ? strbytes.Length : 16);
+					ArrayHelper.Copy(strbytes, 0, tmpKey, 0, strbytes.Length < 16 ? strbytes.Length : 16);
 				}
 				catch (Exception) {
 				}

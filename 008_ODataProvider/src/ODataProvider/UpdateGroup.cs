@@ -12,8 +12,8 @@ internal class UpdateGroup : ConnectionCommandBase {
     context = args;
     this.batch = new DirectoryBatch();
     SharePointConnectionBuilder.WriteOptionsPrefixed(args,this.batch);
-    if (StringHelper.b()) {
-      StringHelper.UL(args,null);
+    if (StringHelper.IsGoogleAppEngine()) {
+      StringHelper.ApplyCertificateFilter(args,null);
       this.batch.pv("UsePlatformHTTPClient=true");
     }
     try {
@@ -69,7 +69,7 @@ internal class UpdateGroup : ConnectionCommandBase {
     string description;
     string[] parts = new string[3];
     parts[0] = "<mirorel:info desc='Adds groups to the SharePoint site.'>";
-    parts[1] = DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias)+SharePointConnectionBuilder.FullInputsSchema;
+    parts[1] = DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias)+SharePointConnectionBuilder.FullInputsSchema;
     parts[2] = "<input "
 +"name=name                desc='The name of the group to be updated.' required='true'/>"
 +"<input "

@@ -13,9 +13,9 @@ namespace ODataProvider
 		{
 			context = args; var request = new IOptionWriterGc((IJsonBulkWriter)this);
 			SharePointConnectionBuilder.WriteOptionsGc(args, request);
-			if (!StringHelper.b())
+			if (!StringHelper.IsGoogleAppEngine())
 			{
-				StringHelper.UL(args, null);
+				StringHelper.ApplyCertificateFilter(args, null);
 				request.Gc("UsePlatformHTTPClient=true");
 			}
 			var list = args.DL("list");
@@ -134,7 +134,7 @@ namespace ODataProvider
 		{
 			try
 			{
-				accepted[0] = CertificateFilter.F(context, data, accepted[0]);
+				accepted[0] = CertificateFilter.AcceptsCertificate(context, data, accepted[0]);
 			}
 			catch (Exception)
 			{

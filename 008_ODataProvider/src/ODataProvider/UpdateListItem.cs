@@ -15,9 +15,9 @@ namespace ODataProvider
 			// the request runs.
 			context = args; var request = new IOptionWriterPublic((IJsonStringWriter)this);
 			SharePointConnectionBuilder.WriteOptionsPublic(args, request);
-			if (!StringHelper.b())
+			if (!StringHelper.IsGoogleAppEngine())
 			{
-				StringHelper.UL(args, null);
+				StringHelper.ApplyCertificateFilter(args, null);
 				request.Pe("UsePlatformHTTPClient=true");
 			}
 			try
@@ -48,7 +48,7 @@ namespace ODataProvider
 			{
 				if (!StringHelper.GD(args.DL("itemcount")))
 				{
-					var itemCount = StringHelper.GR(args.DL("itemcount"));
+					var itemCount = StringHelper.ToInt(args.DL("itemcount"));
 					for (var item = 0; item < itemCount; item++)
 					{
 						request.V();
@@ -63,7 +63,7 @@ namespace ODataProvider
 							// The value is looked up by the field's name and the item index, so
 							// field "Title" of item 2 reads Title#3 style input at index 2.
 							var value = args.LQ(request.e(item), item);
-							value = !StringHelper.GD(value) ? StringHelper.bW(value) : "";
+							value = !StringHelper.GD(value) ? StringHelper.EscapeXml(value) : "";
 							var format = args.LQ("format", field);
 							if (!StringHelper.GD(format))
 							{
@@ -79,7 +79,7 @@ namespace ODataProvider
 									{
 										// Boolean values become "1" or "0"; unparsable text falls
 										// back to false and so to "0".
-										value = StringHelper.sh(value, false) ? "1" : "0";
+										value = StringHelper.ToBool(value, false) ? "1" : "0";
 									}
 								}
 							}
@@ -134,7 +134,7 @@ namespace ODataProvider
 		}
 		public string GetDescription()
 		{
-			var info = "<mirorel:info desc='Updates an item in a list on a SharePoint site.'>" + DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias) + SharePointConnectionBuilder.FullInputsSchema + SharePointConnectionBuilder.ListInputSchema + "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><input name=itemid            desc='The ID of the item to update. This can be obtained by a previous call to the &apos;ListItems&apos; operation.' required=true /><input name=name#             desc='The name of the field to update.' /><input name=value#            desc='The new value of the field.' /><input name=format#           desc='The format of the field.' def='String'/><output name=result           desc='Boolean value indicating whether the operation was successful.' /></mirorel:info>";
+			var info = "<mirorel:info desc='Updates an item in a list on a SharePoint site.'>" + DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias) + SharePointConnectionBuilder.FullInputsSchema + SharePointConnectionBuilder.ListInputSchema + "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><input name=itemid            desc='The ID of the item to update. This can be obtained by a previous call to the &apos;ListItems&apos; operation.' required=true /><input name=name#             desc='The name of the field to update.' /><input name=value#            desc='The new value of the field.' /><input name=format#           desc='The format of the field.' def='String'/><output name=result           desc='Boolean value indicating whether the operation was successful.' /></mirorel:info>";
 			return info;
 		}
 		public void WriteString(string text)
@@ -157,7 +157,7 @@ namespace ODataProvider
 		{
 			try
 			{
-				accepted[0] = CertificateFilter.F(context, data, accepted[0]);
+				accepted[0] = CertificateFilter.AcceptsCertificate(context, data, accepted[0]);
 			}
 			catch (Exception)
 			{

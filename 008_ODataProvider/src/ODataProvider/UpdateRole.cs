@@ -11,9 +11,9 @@ namespace ODataProvider
 		{
 			context = args; request = new DirectoryBatch();
 			SharePointConnectionBuilder.WriteOptionsPrefixed(args, request);
-			if (!StringHelper.b())
+			if (!StringHelper.IsGoogleAppEngine())
 			{
-				StringHelper.UL(args, null);
+				StringHelper.ApplyCertificateFilter(args, null);
 				request.pv("UsePlatformHTTPClient=true");
 			}
 			try
@@ -31,7 +31,7 @@ namespace ODataProvider
 				if (!StringHelper.GD(args.DL("permissions")))
 				{
 					// Permissions must parse as a number; the role's permissions are a long value.
-					request.P(0, StringHelper.GR(args.DL("permissions")));
+					request.P(0, StringHelper.ToInt(args.DL("permissions")));
 				}
 				if (!StringHelper.GD(args.DL("newname")))
 				{
@@ -58,7 +58,7 @@ namespace ODataProvider
 		public string GetDescription()
 		{
 			var info = "<mirorel:info desc='Updates a specified role.'>"
-			         + DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias)
+			         + DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias)
 			         + SharePointConnectionBuilder.FullInputsSchema
 			         + "<input name=name                desc='The name of the role to be updated.' required='true'/>"
 			         + "<input name=newname             desc='The new name of the role if you are changing its name.'/>"

@@ -13,9 +13,9 @@ namespace ODataProvider
 		{
 			context = args; request = new DirectoryBatch((IDirectoryListener)this);
 			SharePointConnectionBuilder.WriteOptionsPrefixed(args, request);
-			if (!StringHelper.b())
+			if (!StringHelper.IsGoogleAppEngine())
 			{
-				StringHelper.UL(args, null);
+				StringHelper.ApplyCertificateFilter(args, null);
 				request.pv("UsePlatformHTTPClient=true");
 			}
 			try
@@ -60,7 +60,7 @@ namespace ODataProvider
 		public string GetDescription()
 		{
 			var info = "<mirorel:info desc='Updates a specified role.'>"
-			         + DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias)
+			         + DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias)
 			         + SharePointConnectionBuilder.FullInputsSchema
 			         + "<input name=loginname          desc='The login name of the user.' required='false' />"
 			         + "<input name=name               desc='The name of the role to be added.'/>"
@@ -93,7 +93,7 @@ namespace ODataProvider
 		{
 			try
 			{
-				accepted[0] = CertificateFilter.F(context, data, accepted[0]);
+				accepted[0] = CertificateFilter.AcceptsCertificate(context, data, accepted[0]);
 			}
 			catch (Exception)
 			{

@@ -12,9 +12,9 @@ namespace ODataProvider
 		{
 			context = args; var request = new IOptionWriterBy((ListViewSink)this);
 			SharePointConnectionBuilder.WriteOptionsBy(args, request);
-			if (!StringHelper.b())
+			if (!StringHelper.IsGoogleAppEngine())
 			{
-				StringHelper.UL(args, null);
+				StringHelper.ApplyCertificateFilter(args, null);
 				request.By("UsePlatformHTTPClient=true");
 			}
 			// All inputs are passed through even when empty; isdefault that is missing or
@@ -23,7 +23,7 @@ namespace ODataProvider
 			request.Bk(args.DL("name"));
 			request.Bf(args.DL("viewid"));
 			request.Bn(args.DL("fields"));
-			request.Bt(StringHelper.sh(args.DL("isdefault"), false));
+			request.Bt(StringHelper.ToBool(args.DL("isdefault"), false));
 			request.BM(args.DL("query"));
 			request.Bo(args.DL("type"));
 			try
@@ -53,7 +53,7 @@ namespace ODataProvider
 		public string GetDescription()
 		{
 			var info = "<mirorel:info description='Updates a specified view.' >"
-			         + DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias)
+			         + DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias)
 			         + SharePointConnectionBuilder.FullInputsSchema
 			         + "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>"
 			         + "<input name=viewid           desc='The id of the view you wish to update.' required='true'/>"
@@ -82,7 +82,7 @@ namespace ODataProvider
 		{
 			try
 			{
-				accepted[0] = CertificateFilter.F(context, data, accepted[0]);
+				accepted[0] = CertificateFilter.AcceptsCertificate(context, data, accepted[0]);
 			}
 			catch (Exception)
 			{

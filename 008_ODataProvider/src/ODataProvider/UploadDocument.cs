@@ -13,9 +13,9 @@ namespace ODataProvider
 		{
 			context = args; var request = new DocumentBatch((IJsonFieldWriter)this);
 			SharePointConnectionBuilder.WriteBaseOptions(args, request);
-			if (!StringHelper.b())
+			if (!StringHelper.IsGoogleAppEngine())
 			{
-				StringHelper.UL(args, null);
+				StringHelper.ApplyCertificateFilter(args, null);
 				request.JP("UsePlatformHTTPClient=true");
 			}
 			var file = args.DL("file");
@@ -54,7 +54,7 @@ namespace ODataProvider
 				args.LD("result", "true");
 				// The ID lookup runs only when ReturnID is exactly "true" as judged by the
 				// helper's comparison.
-				if (!StringHelper.GD(args.DL("ReturnID")) && StringHelper.sN(args.DL("ReturnID"), "true"))
+				if (!StringHelper.GD(args.DL("ReturnID")) && StringHelper.EqualsIgnoreCase(args.DL("ReturnID"), "true"))
 				{
 					var transferred = SharePointConnectionBuilder.RunRequest(context, request.JP("TransferredData"));
 					var keys = transferred.Dw();
@@ -62,7 +62,7 @@ namespace ODataProvider
 					{
 						var key = keys[index];
 						// The document name is published both under its own key and as FileRef.
-						if (StringHelper.sN("document_name", key))
+						if (StringHelper.EqualsIgnoreCase("document_name", key))
 						{
 							args.LD("FileRef", transferred.Dk(key));
 						}
@@ -95,7 +95,7 @@ namespace ODataProvider
 		public string GetDescription()
 		{
 			var info = "<mirorel:info description='Uploads a document to the specified document library.' >"
-			+ DescriptionBuilder.a(SharePointConnectionBuilder.ProviderAlias)
+			+ DescriptionBuilder.CommonInputs(SharePointConnectionBuilder.ProviderAlias)
 			+ SharePointConnectionBuilder.FullInputsSchema
 			+ SharePointConnectionBuilder.LibraryInputSchema
 			+ "<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>"
@@ -135,7 +135,7 @@ namespace ODataProvider
 		{
 			try
 			{
-				accepted[0] = CertificateFilter.F(context, data, accepted[0]);
+				accepted[0] = CertificateFilter.AcceptsCertificate(context, data, accepted[0]);
 			}
 			catch (Exception)
 			{

@@ -29,7 +29,7 @@ namespace ODataProvider
 			// Checked only when r is set and the statement holds an UPSERT.
 			if (r && !azl.NF(ProviderCapability.UPSERT) && t.GetUpsert() != null)
 			{
-				throw ErrorFactory2.e("UpsertStatement", "The provider does not allow the {0} operation.", "UPSERT");
+				throw ErrorFactory2.Create("UpsertStatement", "The provider does not allow the {0} operation.", "UPSERT");
 			}
 		}
 		/// <summary>
@@ -38,7 +38,7 @@ namespace ODataProvider
 		protected internal override bool AS()
 		{
 			// Bulk mode needs the BULK_UPSERT hint and a BatchOperationMode other than "General".
-			return StringHelper.sc(azl.Nc(t.GetStatement()), "BULK_UPSERT") && !StringHelper.sN("General", azl.NU(DbOptions.BatchOperationMode));
+			return StringHelper.ContainsIgnoreCase(azl.Nc(t.GetStatement()), "BULK_UPSERT") && !StringHelper.EqualsIgnoreCase("General", azl.NU(DbOptions.BatchOperationMode));
 		}
 		/// <summary>
 		/// Execute

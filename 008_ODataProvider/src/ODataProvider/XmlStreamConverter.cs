@@ -93,15 +93,15 @@ namespace ODataProvider {
 			this.ThrowIfError();
 			// A null content type skips the check. Any type containing "xml" is accepted.
 			if (this.contentType != null && this.contentType.Contains("xml") == false) {
-				throw ErrorFactory2.e("500", "Invalid XML markup. Expected xml, but instead found [{0}].", this.contentType);
+				throw ErrorFactory2.Create("500", "Invalid XML markup. Expected xml, but instead found [{0}].", this.contentType);
 			}
 			try {
 				this.parser.SetValue(markup);
 			} catch (System.Exception ex) {
-				if (StringHelper.WL(ex).Contains("Invalid XML")) {
-					throw ErrorFactory2.e("500", "{0} Expected xml, but could not parse the response.", StringHelper.WL(ex));
+				if (StringHelper.GetMessage(ex).Contains("Invalid XML")) {
+					throw ErrorFactory2.Create("500", "{0} Expected xml, but could not parse the response.", StringHelper.GetMessage(ex));
 				}
-				throw new CompileException("500", StringHelper.WL(ex));
+				throw new CompileException("500", StringHelper.GetMessage(ex));
 			}
 		}
 		public virtual void EndDocument() {
@@ -139,13 +139,13 @@ namespace ODataProvider {
 					// attribute needs predicate matching.
 					if (key.Contains("[@")) {
 						int slash = key.LastIndexOf('/');
-						int predicate = TextHelper.a(key, slash).IndexOf("[@");
+						int predicate = TextHelper.Substring(key, slash).IndexOf("[@");
 						if (predicate > 0) {
 							this.hasAttributePaths = true;
 							if (this.attributePaths == null) {
 								this.attributePaths = new NameValueStore();
 							}
-							this.attributePaths.s(TextHelper.a(key, 0, slash + predicate), "");
+							this.attributePaths.s(TextHelper.Substring(key, 0, slash + predicate), "");
 						}
 					}
 				}
@@ -191,7 +191,7 @@ namespace ODataProvider {
 				}
 				int colon = name.IndexOf(':');
 				if (colon > 0) {
-					this.localName = TextHelper.a(name, colon + 1);
+					this.localName = TextHelper.Substring(name, colon + 1);
 				} else {
 					this.localName = name;
 				}
@@ -205,7 +205,7 @@ namespace ODataProvider {
 						this.repeatPaths.s(this.currentPath, "");
 					}
 					if (this.hasWildcards && this.outputBuffer.CurrentPath().Equals(this.currentPath) && this.currentPath.EndsWith("/" + JsonPathBuilder.WildcardMarker)) {
-						path = TextHelper.a(this.currentPath, 0, this.currentPath.Length - 1) + this.lastElementName;
+						path = TextHelper.Substring(this.currentPath, 0, this.currentPath.Length - 1) + this.lastElementName;
 						this.repeatPaths.s(path, "");
 					}
 				} else {
@@ -233,7 +233,7 @@ namespace ODataProvider {
 									repeatPath.vQ("/").vQ(this.pathStack.GetName(level));
 								}
 								this.outputBuffer.AddColumn(wildcardPath + "[_repeatpath]", "_repeatpath", repeatPath.ToString());
-								this.outputBuffer.AddColumn(wildcardPath + "[_wildcardrepeatpath]", "_wildcardrepeatpath", StringHelper.jk(wildcardPath, "%", "*"));
+								this.outputBuffer.AddColumn(wildcardPath + "[_wildcardrepeatpath]", "_wildcardrepeatpath", StringHelper.Replace(wildcardPath, "%", "*"));
 							}
 							// After entering a wildcard section, the built path is replaced by the
 							// wildcard pattern itself. The offsets are rebuilt from each '/' in
@@ -277,7 +277,7 @@ namespace ODataProvider {
 				return;
 			}
 			if (name.IndexOf(':') > 0) {
-				this.localName = TextHelper.a(name, name.IndexOf(':') + 1);
+				this.localName = TextHelper.Substring(name, name.IndexOf(':') + 1);
 			} else {
 				this.localName = name;
 			}
@@ -319,7 +319,7 @@ namespace ODataProvider {
 				// Containers under a wildcard are looked up by their concrete name, the pattern
 				// with the final marker replaced by the element name.
 				if (this.hasWildcards && path.EndsWith("/" + JsonPathBuilder.WildcardMarker)) {
-					if (this.repeatPaths.ContainsKey(TextHelper.a(path, 0, path.Length - 1) + this.localName)) {
+					if (this.repeatPaths.ContainsKey(TextHelper.Substring(path, 0, path.Length - 1) + this.localName)) {
 						this.pathStack.Pop();
 						this.PopPath();
 						return;
@@ -411,7 +411,7 @@ namespace ODataProvider {
 					// A value under a wildcard pattern is stored under the concrete element name
 					// instead of the marker.
 					if (this.hasWildcards && this.wildcardPaths.Contains(path) && path.EndsWith("/" + JsonPathBuilder.WildcardMarker)) {
-						path = TextHelper.a(path, 0, path.Length - 1) + name;
+						path = TextHelper.Substring(path, 0, path.Length - 1) + name;
 					}
 					this.outputBuffer.AddHeader(path, this.valueBuilder.ToString());
 				}
@@ -432,7 +432,7 @@ namespace ODataProvider {
 						if (path.StartsWith(this.outputBuffer.CurrentPath() + "@")) {
 							columnName = name;
 						}
-						path = StringHelper.jk(path, JsonPathBuilder.WildcardMarker, "");
+						path = StringHelper.Replace(path, JsonPathBuilder.WildcardMarker, "");
 					}
 					this.outputBuffer.AddColumn(path, columnName, value);
 				}

@@ -1,7 +1,7 @@
 namespace ODataProvider {
 
-    // The OAuth settings and messages, moved out of EvdeFen.BSS.BaseODataEntity.cs, whose OAuth
-    // callback listener (with its embedded certificate) stays out of the build.
+    // The OAuth settings and messages; the OAuth callback listener (with its embedded certificate)
+    // is in EvdeFen.BSS.BaseODataEntity.cs.
 
     internal class OAuthHelper {
         private OAuthHelper (){}
@@ -627,8 +627,8 @@ namespace ODataProvider {
             context.SetRefreshToken(settings.DL("refresh_token"));
             context.SetLogFile(settings.DL("logfile"));
             context.SetVerbosity(settings.DL("verbosity"));
-            context.SetHideRequestFromLogFile(StringHelper.sh(settings.DL("hiderequestfromlogfile"), false));
-            context.SetUseJwt(StringHelper.sh(settings.DL("oauth_use_jwt"), false));
+            context.SetHideRequestFromLogFile(StringHelper.ToBool(settings.DL("hiderequestfromlogfile"), false));
+            context.SetUseJwt(StringHelper.ToBool(settings.DL("oauth_use_jwt"), false));
             context.SetJwtIssuer(settings.DL("jwt_issuer"));
             context.SetJwtSubject(settings.DL("jwt_subject"));
             context.SetJwtAudience(settings.DL("jwt_audience"));
@@ -638,8 +638,8 @@ namespace ODataProvider {
             context.SetJwtCertStore(settings.DL("jwt_cert_store"));
             context.SetJwtCertStorePassword(settings.DL("jwt_cert_store_password"));
             context.SetJwtCertSubject(settings.DL("jwt_cert_subject"));
-            context.SetJwtValidityTime(StringHelper.ss(settings.DL("jwt_validity_time"), 3600));
-            context.SetWebServerTimeout(StringHelper.ss(settings.DL("webservertimeout"), 120));
+            context.SetJwtValidityTime(StringHelper.ToInt(settings.DL("jwt_validity_time"), 3600));
+            context.SetWebServerTimeout(StringHelper.ToInt(settings.DL("webservertimeout"), 120));
             context.SetSslCert(settings.DL("SSLCert"));
             context.SetFirewallServer(settings.DL("firewall_server"));
             context.SetFirewallType(settings.DL("firewall_type"));
@@ -685,18 +685,18 @@ namespace ODataProvider {
             context.SetRefreshToken(parameters.Dk("refresh_token"));
             context.SetLogFile(parameters.Dk("logfile"));
             context.SetVerbosity(parameters.Dk("verbosity"));
-            context.SetHideRequestFromLogFile(StringHelper.sh(parameters.Dk("hiderequestfromlogfile"), false));
-            context.SetUseJwt(StringHelper.sh(parameters.Dk("oauth_use_jwt"), false));
+            context.SetHideRequestFromLogFile(StringHelper.ToBool(parameters.Dk("hiderequestfromlogfile"), false));
+            context.SetUseJwt(StringHelper.ToBool(parameters.Dk("oauth_use_jwt"), false));
             context.SetJwtIssuer(parameters.Dk("jwt_issuer"));
             context.SetJwtSubject(parameters.Dk("jwt_subject"));
             context.SetJwtAudience(parameters.Dk("jwt_audience"));
             context.SetJwtScope(parameters.Dk("jwt_scope"));
             context.SetJwtSignatureAlgorithm(parameters.Dk("jwt_signature_algorithm"));
-            context.SetJwtCertStoreType(StringHelper.ss(parameters.Dk("jwt_cert_store_type"), 0));
+            context.SetJwtCertStoreType(StringHelper.ToInt(parameters.Dk("jwt_cert_store_type"), 0));
             context.SetJwtCertStore(parameters.Dk("jwt_cert_store"));
             context.SetJwtCertStorePassword(parameters.Dk("jwt_cert_store_password"));
             context.SetJwtCertSubject(parameters.Dk("jwt_cert_subject"));
-            context.SetJwtValidityTime(StringHelper.ss(parameters.Dk("jwt_validity_time"), 3600));
+            context.SetJwtValidityTime(StringHelper.ToInt(parameters.Dk("jwt_validity_time"), 3600));
             context.SetSslCert(parameters.Dk("SSLCert"));
             context.SetFirewallServer(parameters.Dk("firewall_server"));
             context.SetFirewallType(parameters.Dk("firewall_type"));

@@ -17,11 +17,11 @@ internal class HttpRequestHelper {
 		ValueList<string> sensitiveParams=null;
 		if(url.LastIndexOf('/')>9)
 		{
-		url=TextHelper.a(url,0,TextHelper.a(url,9).IndexOf('/')+9);
+		url=TextHelper.Substring(url,0,TextHelper.Substring(url,9).IndexOf('/')+9);
 		}
 		request.qd("UserAgent=EvdeFen Data Provider Engine - www.provider-engine.example - Accepts: gzip");
-		request.qb(StringHelper.bW(user));
-		request.d(StringHelper.bW(password));
+		request.qb(StringHelper.EscapeXml(user));
+		request.d(StringHelper.EscapeXml(password));
 		request.q(url);
 		request.b(0);
 		if(!StringHelper.GD(domain))
@@ -62,7 +62,7 @@ internal class HttpRequestHelper {
 		request.m(settings.Dk("proxy_server"));
 		if(!StringHelper.GD(settings.Dk("proxy_port")))
 		{
-		request.W(StringHelper.ss(settings.Dk("proxy_port"),80));
+		request.W(StringHelper.ToInt(settings.Dk("proxy_port"),80));
 		}
 		if(!StringHelper.GD(settings.Dk("proxy_user")))
 		{
@@ -140,7 +140,7 @@ internal class HttpRequestHelper {
 		}
 		else
 		{
-		if(!StringHelper.GD(settings.Dk("proxy_auto"))&&StringHelper.sh(settings.Dk("proxy_auto"),true))
+		if(!StringHelper.GD(settings.Dk("proxy_auto"))&&StringHelper.ToBool(settings.Dk("proxy_auto"),true))
 		{
 		request.qd("RaiseProxyReadErrors=false");
 		request.a(true);
@@ -233,7 +233,7 @@ internal sealed class HttpSchema {
 		InputSchema=("<input name=user            desc='The username to authenticate with if the authscheme parameter is set to something other than None.' />"+"<input name=password        desc='The password to authenticate with if the authscheme parameter is set to something other than None.' />"+"<input name=authscheme      desc='The authorization mechanism to use. Only relevant if user and password are provided. Valid values are BASIC, DIGEST, and NTLM. Defaults to BASIC.' values='NONE,BASIC,DIGEST,NTLM' default='BASIC' />");
 		OAuthSchema=("<input name='version' values='Disabled,1.0,2.0' default='Disabled' desc='The OAuth version. Use OAuth to authorize the request. Default is Disabled.'/>"+"<input name='token' desc='The request token for OAuth.'/>"+"<input name='token_secret' desc='The request token secret. OAuth 1.0 only.'/>"+"<input name='sign_method' values='HMAC-SHA1,PLAINTEXT' default='HMAC-SHA1' desc='The signature method used to calculate the signature for OAuth 1.0.' />"+"<input name='client_id' desc='The client Id. OAuth 1.0 only.'/>"+"<input name='client_secret' desc='The client secret. OAuth 1.0 only.'/>");
 		ParameterSchema=("<input name=paramname#  desc='The name for each parameter to pass with the request.'/>"+"<input name=paramvalue# desc='The value for each parameter to pass with the request.'/>");
-		FullSchema=(DescriptionBuilder.a("http")+DescriptionBuilder.a("http","header")+DescriptionBuilder.a("http","cookie")+"<ns prefix='ssl' name='http://www.feed-namespaces.example/ns?ssl/' />"+"<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />"+"<input name='proxy_server'      desc='The IP address or host name of the proxy server used for the request.' source='proxy_server' />"+"<input name='proxy_auto'        desc='Whether or not the proxy should be detected from Windows system settings. This takes precedence over other proxy settings and is not available in Java.' source='proxy_auto' value='TRUE,FALSE' default='FALSE' />"+"<input name='proxy_port'        desc='The port number of the proxy server.' source='proxy_port' />"+"<input name='proxy_user'        desc='The user Id used to authenticate with the proxy server.' source='proxy_user' />"+"<input name='proxy_password'    desc='The password used to authenticate with the proxy server.' source='proxy_password' />"+"<input name='proxy_authscheme'  desc='The authentication scheme of the proxy server.'  values='BASIC,DIGEST,PROPRIETARY,NONE,NTLM,NEGOTIATE' def='BASIC' />"+"<input name='proxy_authtoken'   desc='The proxy authentication token.' />"+"<input name='proxy_ssltype'     desc='The SSL type of the proxy server.'  values='AUTO, ALWAYS, NEVER, TUNNEL' def='AUTO'/>"+"<input name='firewall_server'   desc='The IP address or host name of the firewall.' source='firewall_host' />"+"<input name='firewall_port'     desc='The port number of the firewall.' source='firewall_port' />"+"<input name='firewall_user'     desc='The user Id used to authenticate with the firewall.' source='firewall_user' />"+"<input name='firewall_password' desc='The password used to authenticate with the firewall.' source='firewall_password' />"+"<input name='firewall_type'     desc='The type of the firewall.' values='NONE,TUNNEL,SOCKS4,SOCKS5' source='firewall_type' default='NONE'/>"+"<input name='kerberoskdc'       desc='The KDC setting of Kerberos, available when authscheme is Negotiate. '/>"+"<input name='kerberosrealm'     desc='The Realm setting of Kerberos, available when authscheme is Negotiate. '/>"+"<input name=internalconfig#     desc='Sets an internal configuration setting.'/>"+"<input name='charset'           desc='The charset of the exchanged/transferred data.' default='UTF-8'/>"+"<input name=httpversion      desc='Version of the HTTP protocol to use.' values='1.0,1.1' default='1.1' />"+"<input name=cookie:*         desc='Any cookies to add to the request.' />"+"<input name=followredirects  desc='Whether or not to follow HTTP redirects.' values='TRUE,FALSE' default='TRUE' />"+"<input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>"+"<input name='sslclientcert'     desc='The name of the certificate store for the client certificate.' />"+"<input name='sslclientcerttype' desc='The store type of the client certificate.' values='USER,MACHINE,PFXFILE,PFXBLOB,JKSFILE,JKSBLOB,PEMKEY_FILE,PEMKEY_BLOB,PUBLIC_KEY_FILE,PUBLIC_KEY_BLOB,SSHPUBLIC_KEY_BLOB,P7BFILE,P7BBLOB,SSHPUBLIC_KEY_FILE,PPKFILE,PPKBLOB,XMLFILE,XMLBLOB' />"+"<input name='sslclientcertpassword' desc='The password of the client certificate.' />"+"<input name='sslclientcertsubject' desc='The subject of the client certificate. Using an asterisk will find the first certificate in the store.' />"+"<input name='logfile'           desc='The file where exchanged/transferred data is logged.'/>"+"<input name='verbosity'         desc='The detail level to use when logging the exchanged/transferred data to the file specified by the logfile input.'/>"+"<output name=ssl:issuer          desc='The issuer of the SSL certificate.' />"+"<output name=ssl:subject         desc='The subject of the SSL certificate.' />"+OutputSchema);
+		FullSchema=(DescriptionBuilder.CommonInputs("http")+DescriptionBuilder.CommonInputs("http","header")+DescriptionBuilder.CommonInputs("http","cookie")+"<ns prefix='ssl' name='http://www.feed-namespaces.example/ns?ssl/' />"+"<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />"+"<input name='proxy_server'      desc='The IP address or host name of the proxy server used for the request.' source='proxy_server' />"+"<input name='proxy_auto'        desc='Whether or not the proxy should be detected from Windows system settings. This takes precedence over other proxy settings and is not available in Java.' source='proxy_auto' value='TRUE,FALSE' default='FALSE' />"+"<input name='proxy_port'        desc='The port number of the proxy server.' source='proxy_port' />"+"<input name='proxy_user'        desc='The user Id used to authenticate with the proxy server.' source='proxy_user' />"+"<input name='proxy_password'    desc='The password used to authenticate with the proxy server.' source='proxy_password' />"+"<input name='proxy_authscheme'  desc='The authentication scheme of the proxy server.'  values='BASIC,DIGEST,PROPRIETARY,NONE,NTLM,NEGOTIATE' def='BASIC' />"+"<input name='proxy_authtoken'   desc='The proxy authentication token.' />"+"<input name='proxy_ssltype'     desc='The SSL type of the proxy server.'  values='AUTO, ALWAYS, NEVER, TUNNEL' def='AUTO'/>"+"<input name='firewall_server'   desc='The IP address or host name of the firewall.' source='firewall_host' />"+"<input name='firewall_port'     desc='The port number of the firewall.' source='firewall_port' />"+"<input name='firewall_user'     desc='The user Id used to authenticate with the firewall.' source='firewall_user' />"+"<input name='firewall_password' desc='The password used to authenticate with the firewall.' source='firewall_password' />"+"<input name='firewall_type'     desc='The type of the firewall.' values='NONE,TUNNEL,SOCKS4,SOCKS5' source='firewall_type' default='NONE'/>"+"<input name='kerberoskdc'       desc='The KDC setting of Kerberos, available when authscheme is Negotiate. '/>"+"<input name='kerberosrealm'     desc='The Realm setting of Kerberos, available when authscheme is Negotiate. '/>"+"<input name=internalconfig#     desc='Sets an internal configuration setting.'/>"+"<input name='charset'           desc='The charset of the exchanged/transferred data.' default='UTF-8'/>"+"<input name=httpversion      desc='Version of the HTTP protocol to use.' values='1.0,1.1' default='1.1' />"+"<input name=cookie:*         desc='Any cookies to add to the request.' />"+"<input name=followredirects  desc='Whether or not to follow HTTP redirects.' values='TRUE,FALSE' default='TRUE' />"+"<input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>"+"<input name='sslclientcert'     desc='The name of the certificate store for the client certificate.' />"+"<input name='sslclientcerttype' desc='The store type of the client certificate.' values='USER,MACHINE,PFXFILE,PFXBLOB,JKSFILE,JKSBLOB,PEMKEY_FILE,PEMKEY_BLOB,PUBLIC_KEY_FILE,PUBLIC_KEY_BLOB,SSHPUBLIC_KEY_BLOB,P7BFILE,P7BBLOB,SSHPUBLIC_KEY_FILE,PPKFILE,PPKBLOB,XMLFILE,XMLBLOB' />"+"<input name='sslclientcertpassword' desc='The password of the client certificate.' />"+"<input name='sslclientcertsubject' desc='The subject of the client certificate. Using an asterisk will find the first certificate in the store.' />"+"<input name='logfile'           desc='The file where exchanged/transferred data is logged.'/>"+"<input name='verbosity'         desc='The detail level to use when logging the exchanged/transferred data to the file specified by the logfile input.'/>"+"<output name=ssl:issuer          desc='The issuer of the SSL certificate.' />"+"<output name=ssl:subject         desc='The subject of the SSL certificate.' />"+OutputSchema);
 	}
 	internal static string SanitizeName(string name)
 	{
@@ -302,7 +302,7 @@ internal sealed class HttpSchema {
 	}
 	internal static string ComputeGuid(string content)
 	{
-		string guid=StringHelper.bh(StringHelper.bI((new System.Text.ASCIIEncoding()).GetBytes(content)));
+		string guid=StringHelper.ToBase64(StringHelper.bI((new System.Text.ASCIIEncoding()).GetBytes(content)));
 		return guid;
 	}
 	internal static HttpRequest GetConnection(CommandArguments args)
@@ -331,9 +331,9 @@ internal class HttpGetCommand:CertificateFilter, ConnectionCommandBase {
 	private NameValueStore headers=new NameValueStore();
 	protected override void ProcessRequest(CommandArguments args)
 	{
-		if(StringHelper.b())
+		if(StringHelper.IsGoogleAppEngine())
 		{
-		StringHelper.UL(args,new string[]{"localfile"});
+		StringHelper.ApplyCertificateFilter(args,new string[]{"localfile"});
 		}
 		N=args;
 		HttpRequest connection=HttpSchema.GetConnection(args);
@@ -379,9 +379,9 @@ internal class HttpPostCommand:CertificateFilter, ConnectionCommandBase {
 	protected override void ProcessRequest(CommandArguments args)
 	{
 		string method=args.DL("method");
-		if(StringHelper.sr(method,"POST")&&StringHelper.b())
+		if(StringHelper.EqualsIgnoreCase(method,"POST")&&StringHelper.IsGoogleAppEngine())
 		{
-		StringHelper.UL(args,null);
+		StringHelper.ApplyCertificateFilter(args,null);
 		}
 		N=args;
 		HttpRequest connection=HttpSchema.GetConnection(args);
@@ -404,7 +404,7 @@ internal class HttpPostCommand:CertificateFilter, ConnectionCommandBase {
 		{
 		throw new ClientException("Mismatch between the paramname and paramvalue parameters.");
 		}
-		bool formData=StringHelper.sN(args.DL("formencoding"),"FORMDATA");
+		bool formData=StringHelper.EqualsIgnoreCase(args.DL("formencoding"),"FORMDATA");
 		if(formData)
 		{
 		connection.lt("MULTIPARTFORMDATA");
@@ -420,7 +420,7 @@ internal class HttpPostCommand:CertificateFilter, ConnectionCommandBase {
 		{
 		try
 		{
-		handler.AddFormFieldBytes(name,StringHelper.V(new FileSource(TextHelper.a(value,"file:///".Length))));
+		handler.AddFormFieldBytes(name,StringHelper.V(new FileSource(TextHelper.Substring(value,"file:///".Length))));
 		}
 		catch(System.Exception)
 		{
@@ -450,7 +450,7 @@ internal class HttpPostCommand:CertificateFilter, ConnectionCommandBase {
 		}
 		else
 		{
-		body.vQ(StringHelper.GI(value));
+		body.vQ(StringHelper.UrlEncode(value));
 		}
 		}
 		index++;
@@ -463,7 +463,7 @@ internal class HttpPostCommand:CertificateFilter, ConnectionCommandBase {
 		{
 		if(StringHelper.GD(contentType))
 		{
-		contentType=GetContentType(TextHelper.a(postData,7));
+		contentType=GetContentType(TextHelper.Substring(postData,7));
 		}
 		body.vQ(postData);
 		}
@@ -471,7 +471,7 @@ internal class HttpPostCommand:CertificateFilter, ConnectionCommandBase {
 		{
 		if(StringHelper.GD(contentType))
 		{
-		if(StringHelper.sr(method,"POST"))
+		if(StringHelper.EqualsIgnoreCase(method,"POST"))
 		{
 		contentType="application/x-www-form-urlencoded";
 		}
@@ -488,7 +488,7 @@ internal class HttpPostCommand:CertificateFilter, ConnectionCommandBase {
 		}
 		else
 		{
-		body.vQ(StringHelper.GI(postData));
+		body.vQ(StringHelper.UrlEncode(postData));
 		}
 		}
 		else
@@ -530,7 +530,7 @@ internal class HttpPostCommand:CertificateFilter, ConnectionCommandBase {
 	}
 	private static string GetContentType(string path)
 	{
-		string extension=StringHelper.Gs(StringHelper.sB(StringHelper.h(path),""));
+		string extension=StringHelper.ToLowerCase(StringHelper.IfEmpty(StringHelper.h(path),""));
 		string contentType;
 		if(extension.Equals(".txt"))
 		{

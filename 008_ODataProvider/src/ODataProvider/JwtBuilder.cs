@@ -1,7 +1,7 @@
 namespace ODataProvider {
 using System;
 
-// The JWT assertion builder of the OAuth flow, moved out of rsbwrap190_csharp4_x86.cs (whose other classes stay out).
+// The JWT assertion builder of the OAuth flow.
 
 internal class JwtBuilder {
 	private OAuthContext context;
@@ -21,7 +21,7 @@ internal class JwtBuilder {
 		RsaProcessor rsa=new RsaProcessor(null,new object());
 		rsa.SetHashAlgorithm(2);
 		rsa.SetCertificate(new Certificate(storeType,store,storePassword,subject));
-		rsa.SetMemoryInput(StringHelper.WE(data));
+		rsa.SetMemoryInput(StringHelper.ToUtf8Bytes(data));
 		rsa.Execute();
 		signature=rsa.GetOutput();
 		byte[] result=signature;
@@ -110,11 +110,11 @@ internal class JwtBuilder {
 	internal string CloseObject(CamlStringBuilder builder)
 	{
 		string json;
-		if(TextHelper.b(builder,builder.X()-1).Equals(","))
+		if(TextHelper.Substring(builder,builder.X()-1).Equals(","))
 		{
 		builder.a(builder.X()-1,builder.X());
 		}
-		if(!TextHelper.b(builder,builder.X()-1).Equals("}"))
+		if(!TextHelper.Substring(builder,builder.X()-1).Equals("}"))
 		{
 		builder.vQ("}");
 		}
