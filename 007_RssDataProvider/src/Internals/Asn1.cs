@@ -1,5 +1,5 @@
 // The DER reader and writer and the ASN.1 element classes that the key files (Rsa*, Dsa*, Ec*,
-// EdDsa*) and the PKCS#12 structures (rr-hb.cs) are built on, written from their callers.
+// EdDsa*) and the PKCS#12 structures (Pkcs12.cs) are built on, written from their callers.
 namespace RssDataProvider
 {
     using System;
