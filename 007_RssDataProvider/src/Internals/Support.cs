@@ -1,6 +1,6 @@
 // Small helpers of the part written from their callers: the pooled-connection record and the error
 // result of RssWebRequest.cs, the JSON reader its error parser walks, the message localization of
-// rrsoa.cs, and the exception family these name.
+// OAuthContext.cs, and the exception family these name.
 namespace RssDataProvider
 {
     using System;
