@@ -1,5 +1,5 @@
 // The part's HTTP transfer (ChannelHost and its options and listeners), written from its callers
-// (FeedRequestBase, RssWebRequest.cs): a GET or POST through System.Net, whose response headers
+// (FeedRequestBase, ConnectionPool.cs): a GET or POST through System.Net, whose response headers
 // and body chunks are handed to the listener as they arrive.
 namespace RssDataProvider
 {

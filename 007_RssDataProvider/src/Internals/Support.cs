@@ -1,5 +1,5 @@
 // Small helpers of the part written from their callers: the pooled-connection record and the error
-// result of RssWebRequest.cs, the JSON reader its error parser walks, the message localization of
+// result of ConnectionPool.cs, the JSON reader its error parser walks, the message localization of
 // OAuthContext.cs, and the exception family these name.
 namespace RssDataProvider
 {
