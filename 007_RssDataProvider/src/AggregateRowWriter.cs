@@ -176,7 +176,7 @@ namespace RssDataProvider
                                 contextStack.N();
                             }
                         }
-                        else if (JsonText.XO(j) || (als.t() != 0 && als.t() != 1))
+                        else if (JsonText.IsNullOrEmpty(j) || (als.t() != 0 && als.t() != 1))
                         {
                             if ((!contextStack.j()))
                             {
@@ -209,7 +209,7 @@ namespace RssDataProvider
 
             string text2;
             string key;
-            if ((keyPending && JsonText.XO(j)))
+            if ((keyPending && JsonText.IsNullOrEmpty(j)))
             {
                 if (endsWithBracket)
                 {

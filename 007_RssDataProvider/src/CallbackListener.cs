@@ -97,10 +97,10 @@ namespace RssDataProvider
       try
       {
         byte[] publicKey = null;
-        bool cond1 = StringUtil2.XO(certificate);
+        bool cond1 = StringUtil2.IsNullOrEmpty(certificate);
         if (!cond1)
         {
-          publicKey = StringUtil2.AF(certificate);
+          publicKey = StringUtil2.FromBase64(certificate);
         }
         else
         {
@@ -140,20 +140,20 @@ namespace RssDataProvider
       if (num > 0)
       {
         bool flag = request.IndexOf("&melmetro=true") > -1;
-        string text = StringUtil.D(request, request.IndexOf('?') + 1, request.IndexOf(' ', num));
-        string[] array = StringUtil2.HH(text, '&');
+        string text = StringUtil.Substring(request, request.IndexOf('?') + 1, request.IndexOf(' ', num));
+        string[] array = StringUtil2.Split(text, '&');
         for (int i = 0; i < array.Length; i++)
         {
-          string[] array2 = StringUtil2.HH(array[i], '=');
-          string text3 = StringUtil2.Cm(this.context.GetVersion(), "1.0");
+          string[] array2 = StringUtil2.Split(array[i], '=');
+          string text3 = StringUtil2.IfEmpty(this.context.GetVersion(), "1.0");
           if ((text3.Equals("1.0") && array2[0].Equals("oauth_verifier")) || (text3.Equals("2.0") && array2[0].Equals("code")))
           {
             try
             {
-              string text2 = StringUtil2.Xn(array2[1]);
+              string text2 = StringUtil2.UrlDecode(array2[1]);
               if (flag)
               {
-                text2 = StringUtil2.AX(text2);
+                text2 = StringUtil2.UrlDecode(text2);
               }
               this.context.SetVerifier(text2);
             }
@@ -176,16 +176,16 @@ namespace RssDataProvider
       int num = request.IndexOf('?');
       if (num > 0)
       {
-        string text = StringUtil.D(request, request.IndexOf('?') + 1, request.IndexOf(' ', num));
-        string[] array = StringUtil2.tY(text, true, '&');
+        string text = StringUtil.Substring(request, request.IndexOf('?') + 1, request.IndexOf(' ', num));
+        string[] array = StringUtil2.Split(text, true, '&');
         for (int i = 0; i < array.Length; i++)
         {
-          string[] array2 = StringUtil2.tY(array[i], true, '=');
+          string[] array2 = StringUtil2.Split(array[i], true, '=');
           if (array2.Length > 1)
           {
             try
             {
-              array2[1] = StringUtil2.Xn(array2[1]);
+              array2[1] = StringUtil2.UrlDecode(array2[1]);
             }
             catch (CacheException)
             {
@@ -205,7 +205,7 @@ namespace RssDataProvider
     {
       int num = request.IndexOf('?');
       string result = "";
-      string version = StringUtil2.Cm(this.context.GetVersion(), "1.0");
+      string version = StringUtil2.IfEmpty(this.context.GetVersion(), "1.0");
       if (!version.Equals("2.0"))
       {
         return result;
@@ -216,11 +216,11 @@ namespace RssDataProvider
         return result;
       }
       bool flag = request.IndexOf("&melmetro=true") > -1;
-      string text = StringUtil.D(request, request.IndexOf('?') + 1, request.IndexOf(' ', num));
-      string[] array = StringUtil2.HH(text, '&');
+      string text = StringUtil.Substring(request, request.IndexOf('?') + 1, request.IndexOf(' ', num));
+      string[] array = StringUtil2.Split(text, '&');
       for (int i = 0; i < array.Length; i++)
       {
-        string[] array2 = StringUtil2.HH(array[i], '=');
+        string[] array2 = StringUtil2.Split(array[i], '=');
         cond1 = array2[0].Equals("access_token");
         if (cond1)
         {
@@ -229,11 +229,11 @@ namespace RssDataProvider
             cond1 = flag;
             if (cond1)
             {
-              this.context.SetToken(StringUtil2.AX(StringUtil2.Xn(array2[1])));
+              this.context.SetToken(StringUtil2.UrlDecode(StringUtil2.UrlDecode(array2[1])));
             }
             else
             {
-              this.context.SetToken(StringUtil2.Xn(array2[1]));
+              this.context.SetToken(StringUtil2.UrlDecode(array2[1]));
             }
           }
           catch (System.Exception ex)
@@ -246,7 +246,7 @@ namespace RssDataProvider
         {
           try
           {
-            this.context.SetRefreshToken(StringUtil2.Xn(array2[1]));
+            this.context.SetRefreshToken(StringUtil2.UrlDecode(array2[1]));
           }
           catch (System.Exception ex)
           {
@@ -257,7 +257,7 @@ namespace RssDataProvider
         {
           try
           {
-            this.context.SetExpiresIn(StringUtil2.Cv(StringUtil2.Xn(array2[1]), -1));
+            this.context.SetExpiresIn(StringUtil2.ToInt(StringUtil2.UrlDecode(array2[1]), -1));
           }
           catch (System.Exception ex)
           {
@@ -286,7 +286,7 @@ namespace RssDataProvider
       {
         if (buffer.Length > 0)
         {
-          string text = StringUtil2.Ht(buffer, "UTF-8");
+          string text = StringUtil2.GetString(buffer, "UTF-8");
           bool cond1 = text.StartsWith("GET ") && !IsResponseSent();
           if (cond1)
           {
@@ -302,7 +302,7 @@ namespace RssDataProvider
             {
               text3 = this.ParseVerifier(text);
             }
-            cond1 = StringUtil2.XO(text3);
+            cond1 = StringUtil2.IsNullOrEmpty(text3);
             object[] array;
             if (!cond1)
             {

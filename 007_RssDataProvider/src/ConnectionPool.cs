@@ -499,21 +499,21 @@ namespace RssDataProvider {
 
         public ResponseParser(string contentType, HttpRequestOptions options) {
             // With no content type neither reader is set up, so Parse returns null for every body.
-            if (!JsonText.XO(contentType)) {
-                string[] parts = JsonText.tO(contentType, true, ";");
+            if (!JsonText.IsNullOrEmpty(contentType)) {
+                string[] parts = JsonText.Split(contentType, true, ";");
                 string value = null;
                 for (int i = 0; i < parts.Length; i++) {
                     // For "application/json; charset=iso-8859-1" the charset becomes "iso-8859-1";
                     // without one it stays "utf-8".
                     if (parts[i].StartsWith("charset")) {
-                        string[] pair = JsonText.tO(parts[i], true, "=");
+                        string[] pair = JsonText.Split(parts[i], true, "=");
                         if (pair.Length == 2) {
                             value = pair[1];
                         }
                     }
                 }
 
-                if (!JsonText.XO(value)) {
+                if (!JsonText.IsNullOrEmpty(value)) {
                     this.charset = value;
                 }
 
@@ -546,7 +546,7 @@ namespace RssDataProvider {
         /// </summary>
         public ErrorResult Parse(byte[] data, int offset, int length) {
             try {
-                string text = JsonText.v(data, offset, length, this.charset);
+                string text = JsonText.GetString(data, offset, length, this.charset);
                 if (this.jsonNavigator != null) {
                     this.jsonNavigator.B(text);
                 } else if (this.xmlReader != null) {
@@ -601,8 +601,8 @@ namespace RssDataProvider {
                 ErrorResult response = Responses.M(i);
                 if (this.jsonNavigator.v(response.D())) {
                     this.jsonNavigator.N(response.D());
-                    string value = JsonText.HO(this.jsonNavigator.p(), true);
-                    if (JsonText.CG(response.f(), "CONTAINS")) {
+                    string value = JsonText.Trim(this.jsonNavigator.p(), true);
+                    if (JsonText.EqualsIgnoreCase(response.f(), "CONTAINS")) {
                         if (value.Contains(response.V())) {
                             match = response;
                             break;
@@ -623,8 +623,8 @@ namespace RssDataProvider {
                     this.jsonNavigator.N(path);
                     // A node type of 5 is treated as having no value, so it adds nothing to the
                     // message or code.
-                    string value = this.jsonNavigator.t() == 5 ? null : JsonText.HO(this.jsonNavigator.p(), true);
-                    if (!JsonText.XO(value)) {
+                    string value = this.jsonNavigator.t() == 5 ? null : JsonText.Trim(this.jsonNavigator.p(), true);
+                    if (!JsonText.IsNullOrEmpty(value)) {
                         if (this.message.s() > 0) {
                             this.message.Jd(0, "[" + value + "] ");
                         } else {
@@ -639,16 +639,16 @@ namespace RssDataProvider {
                 string path = SecondaryNames.M(i);
                 if (this.jsonNavigator.v(path)) {
                     this.jsonNavigator.N(path);
-                    string value = JsonText.HO(this.jsonNavigator.p(), true);
+                    string value = JsonText.Trim(this.jsonNavigator.p(), true);
                     // When the node itself has no text, its children are searched: all text joined
                     // when joinAll is set, else only the first non-empty one.
-                    if (JsonText.XO(value)) {
+                    if (JsonText.IsNullOrEmpty(value)) {
                         value = joinAll ? CollectText(this.jsonNavigator) : FindFirstText(this.jsonNavigator);
                     }
 
                     // seenMessages stops the same text being appended twice when several paths
                     // resolve to it.
-                    if (!JsonText.XO(value) && !seenMessages.Contains(value)) {
+                    if (!JsonText.IsNullOrEmpty(value) && !seenMessages.Contains(value)) {
                         this.message.Be(value + (value.EndsWith(".") ? " " : ". "));
                         seenMessages.Add(value);
                     }
@@ -659,7 +659,7 @@ namespace RssDataProvider {
             // for a match.
             if (match != null) {
                 string code = errorCode;
-                if (JsonText.XO(code)) {
+                if (JsonText.IsNullOrEmpty(code)) {
                     code = match.V();
                 }
 
@@ -679,13 +679,13 @@ namespace RssDataProvider {
             for (int i = 0; i < navigator.R(); i++) {
                 // Child indexes in the path start at 1.
                 navigator.N(path + "/[" + (i + 1) + "]");
-                if (!JsonText.XO(navigator.p())) {
+                if (!JsonText.IsNullOrEmpty(navigator.p())) {
                     text = navigator.p();
                 } else {
                     text = FindFirstText(navigator);
                 }
 
-                if (!JsonText.XO(text)) {
+                if (!JsonText.IsNullOrEmpty(text)) {
                     break;
                 }
             }
@@ -700,7 +700,7 @@ namespace RssDataProvider {
             int count = navigator.R();
             for (int i = 0; i < count; i++) {
                 navigator.N(path + "/[" + (i + 1) + "]");
-                if (!JsonText.XO(navigator.p())) {
+                if (!JsonText.IsNullOrEmpty(navigator.p())) {
                     builder.Be(navigator.p()).Be(" ");
                 } else {
                     builder.Be(CollectText(navigator));
@@ -717,8 +717,8 @@ namespace RssDataProvider {
                 ErrorResult response = Responses.M(i);
                 if (this.xmlReader.HasFeature(response.D())) {
                     this.xmlReader.SetCurrentBaseUri(response.D());
-                    string value = JsonText.HO(this.xmlReader.GetValueText(), true);
-                    if (JsonText.CG(response.f(), "CONTAINS")) {
+                    string value = JsonText.Trim(this.xmlReader.GetValueText(), true);
+                    if (JsonText.EqualsIgnoreCase(response.f(), "CONTAINS")) {
                         if (value.Contains(response.V())) {
                             match = response;
                             break;
@@ -739,20 +739,20 @@ namespace RssDataProvider {
                 // A path like "error@code" reads attribute "code" of element "error"; a trailing
                 // '@' leaves the whole path as the element.
                 if (path.IndexOf('@') > -1 && path.IndexOf('@') < path.Length - 1) {
-                    element = StringHelper.D(path, 0, path.IndexOf('@'));
-                    attribute = StringHelper.o(path, path.IndexOf('@') + 1);
+                    element = StringHelper.Substring(path, 0, path.IndexOf('@'));
+                    attribute = StringHelper.Substring(path, path.IndexOf('@') + 1);
                 }
 
                 if (this.xmlReader.HasFeature(element)) {
                     this.xmlReader.SetCurrentBaseUri(element);
                     string value = "";
                     if (attribute != null) {
-                        value = JsonText.XF(this.xmlReader.ResolveNamespace(attribute));
+                        value = JsonText.CheckNull(this.xmlReader.ResolveNamespace(attribute));
                     } else {
-                        value = JsonText.XF(this.xmlReader.GetValueText());
+                        value = JsonText.CheckNull(this.xmlReader.GetValueText());
                     }
 
-                    if (!JsonText.XO(value)) {
+                    if (!JsonText.IsNullOrEmpty(value)) {
                         if (this.message.s() > 0) {
                             this.message.Jd(0, "[" + value + "] ");
                         } else {
@@ -769,20 +769,20 @@ namespace RssDataProvider {
                     string element = path;
                     string attribute = null;
                     if (path.IndexOf('@') > -1 && path.IndexOf('@') < path.Length - 1) {
-                        element = StringHelper.D(path, 0, path.IndexOf('@'));
-                        attribute = StringHelper.o(path, path.IndexOf('@') + 1);
+                        element = StringHelper.Substring(path, 0, path.IndexOf('@'));
+                        attribute = StringHelper.Substring(path, path.IndexOf('@') + 1);
                     }
 
                     if (this.xmlReader.HasFeature(element)) {
                         this.xmlReader.SetCurrentBaseUri(element);
                         string value = "";
                         if (attribute != null) {
-                            value = JsonText.XF(this.xmlReader.ResolveNamespace(attribute));
+                            value = JsonText.CheckNull(this.xmlReader.ResolveNamespace(attribute));
                         } else {
-                            value = JsonText.XF(this.xmlReader.GetValueText());
+                            value = JsonText.CheckNull(this.xmlReader.GetValueText());
                         }
 
-                        if (!JsonText.XO(value) && !seenMessages.Contains(value)) {
+                        if (!JsonText.IsNullOrEmpty(value) && !seenMessages.Contains(value)) {
                             this.message.Be(value + (value.EndsWith(".") ? " " : ". "));
                             seenMessages.Add(value);
                         }

@@ -36,7 +36,7 @@ namespace RssDataProvider
             }
 
             XmlWriterHandle writer = new XmlWriterHandle();
-            writer.SetStream(StringUtil2.f(p0, file, false));
+            writer.SetStream(StringUtil2.OpenOutput(p0, file, false));
             writer.WriteElement("mirorel:script", SchemaNamespace);
             writer.WriteElement("mirorel:info", SchemaNamespace);
             writer.WriteAttribute("title", "", table);

@@ -46,7 +46,7 @@ namespace RssDataProvider
 				if ((reader.h() & 3) == 3)
 				{
 					int unusedBits = array[0];
-					reader = new Asn1Writer(StringUtil.Y(array, 1, array.Length - 1));
+					reader = new Asn1Writer(StringUtil.CopyRange(array, 1, array.Length - 1));
 					array = reader.pE();
 				}
 				if ((reader.h() & 2) != 2)

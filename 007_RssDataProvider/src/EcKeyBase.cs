@@ -108,7 +108,7 @@ namespace RssDataProvider
 				{
 					throw new FtpException2(280, "Error decoding key: invalid EC public key.");
 				}
-				result = new EcPoint(new KeyInteger(1, StringUtil.Y(data, 1, size)), new KeyInteger(1, StringUtil.Y(data, size + 1, size)));
+				result = new EcPoint(new KeyInteger(1, StringUtil.CopyRange(data, 1, size)), new KeyInteger(1, StringUtil.CopyRange(data, size + 1, size)));
 			}
 			return result;
 		}
@@ -141,15 +141,15 @@ namespace RssDataProvider
 			else
 			{
 				string text = null;
-				if (StringUtil.nw(name, "nistp256"))
+				if (StringUtil.EqualsOrdinal(name, "nistp256"))
 				{
 					text = EcCurveUtilities.R;
 				}
-				else if (StringUtil.nw(name, "nistp384"))
+				else if (StringUtil.EqualsOrdinal(name, "nistp384"))
 				{
 					text = EcCurveUtilities.K;
 				}
-				else if (StringUtil.nw(name, "nistp521"))
+				else if (StringUtil.EqualsOrdinal(name, "nistp521"))
 				{
 					text = EcCurveUtilities.H;
 				}
@@ -168,15 +168,15 @@ namespace RssDataProvider
 			else
 			{
 				string text = null;
-				if (StringUtil.nw(oid, EcCurveUtilities.R))
+				if (StringUtil.EqualsOrdinal(oid, EcCurveUtilities.R))
 				{
 					text = "nistp256";
 				}
-				else if (StringUtil.nw(oid, EcCurveUtilities.K))
+				else if (StringUtil.EqualsOrdinal(oid, EcCurveUtilities.K))
 				{
 					text = "nistp384";
 				}
-				else if (StringUtil.nw(oid, EcCurveUtilities.H))
+				else if (StringUtil.EqualsOrdinal(oid, EcCurveUtilities.H))
 				{
 					text = "nistp521";
 				}

@@ -52,13 +52,13 @@ namespace RssDataProvider
 				// example, an offset of 20 and a limit of 10 gives "... OFFSET 20 ROWS FETCH FIRST
 				// 10 ROWS ONLY". When both are set, OFFSET must come first.
 				if(select.GetLimitExpr() != null && select.GetOffsetExpr() != null) {
-					return JsonText.HI("{0} OFFSET {1} ROWS FETCH FIRST {2} ROWS ONLY", sql, select.GetOffset().ToString(), select.GetLimit().ToString());
+					return JsonText.Format("{0} OFFSET {1} ROWS FETCH FIRST {2} ROWS ONLY", sql, select.GetOffset().ToString(), select.GetLimit().ToString());
 				}
 				if(select.GetLimitExpr() != null) {
-					return JsonText.HI("{0} FETCH FIRST {1} ROWS ONLY", sql, select.GetLimit().ToString());
+					return JsonText.Format("{0} FETCH FIRST {1} ROWS ONLY", sql, select.GetLimit().ToString());
 				}
 				if(select.GetOffsetExpr() != null) {
-					return JsonText.HI("{0} OFFSET {1} ROWS", sql, select.GetOffset().ToString());
+					return JsonText.Format("{0} OFFSET {1} ROWS", sql, select.GetOffset().ToString());
 				}
 			}
 			// Statements other than selects, and selects without paging, use the base rendering.
@@ -113,17 +113,17 @@ namespace RssDataProvider
 		protected internal override int MapTypeCode(string typeName) {
 			// Only varchar is tested with this different helper; the other tests check the name
 			// against a keyword. Any unknown name falls back to 16, the same code as varchar.
-			if(JsonText.M(typeName, "varchar", true)) {
+			if(JsonText.StartsWith(typeName, "varchar", true)) {
 				return 16;
-			} else if(JsonText.CG("decimal", typeName)) {
+			} else if(JsonText.EqualsIgnoreCase("decimal", typeName)) {
 				return 8;
-			} else if(JsonText.CG("date", typeName)) {
+			} else if(JsonText.EqualsIgnoreCase("date", typeName)) {
 				return 5;
-			} else if(JsonText.CG("time", typeName)) {
+			} else if(JsonText.EqualsIgnoreCase("time", typeName)) {
 				return 17;
-			} else if(JsonText.CG("timestamp", typeName)) {
+			} else if(JsonText.EqualsIgnoreCase("timestamp", typeName)) {
 				return 6;
-			} else if(JsonText.CG("binary", typeName) || JsonText.CG("container", typeName)) {
+			} else if(JsonText.EqualsIgnoreCase("binary", typeName) || JsonText.EqualsIgnoreCase("container", typeName)) {
 				return 1;
 			} else {
 				return 16;

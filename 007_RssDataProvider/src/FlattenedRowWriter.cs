@@ -177,7 +177,7 @@ namespace RssDataProvider
             {
                 try
                 {
-                    bool flag = JsonText.XO(d);
+                    bool flag = JsonText.IsNullOrEmpty(d);
                     int num;
 
                     if (!pathStack.E())
@@ -259,7 +259,7 @@ namespace RssDataProvider
         protected internal override void EmitValue(string d)
         {
             string text = ValueFormatter.f(W);
-            if (!(t || JsonText.XO(I) || !I.Equals(text)))
+            if (!(t || JsonText.IsNullOrEmpty(I) || !I.Equals(text)))
             {
                 alr = alm;
             }

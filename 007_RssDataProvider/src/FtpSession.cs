@@ -164,7 +164,7 @@ internal sealed class FtpSession : FtpClientBase {
 
 	private String Encode(String value)
 	{
-		if (StringUtil.UN(value))
+		if (StringUtil.IsNullOrEmpty(value))
 			return "";
 		UrlEncoder encoder = new UrlEncoder();
 		encoder.N(value);
@@ -191,12 +191,12 @@ internal sealed class FtpSession : FtpClientBase {
 			url = url.Trim();
 			if (url.StartsWith("ftp://"))
 			{
-				url = StringUtil.nf(url, "ftp://".Length);
+				url = StringUtil.Substring(url, "ftp://".Length);
 				port = 21;
 			}
 			else if (url.StartsWith("ftps://"))
 			{
-				url = StringUtil.nf(url, "ftps://".Length);
+				url = StringUtil.Substring(url, "ftps://".Length);
 				useSsl = true;
 				port = 990;
 			}
@@ -208,9 +208,9 @@ internal sealed class FtpSession : FtpClientBase {
 			if (url.Contains("@"))
 			{
 				index = url.IndexOf("@");
-				String credentials = StringUtil.f(url, 0, index);
-				url = StringUtil.nf(url, index + 1).Trim();
-				String[] credentialParts = StringUtil.nr(credentials, ":");
+				String credentials = StringUtil.Substring(url, 0, index);
+				url = StringUtil.Substring(url, index + 1).Trim();
+				String[] credentialParts = StringUtil.Split(credentials, ":");
 				if (credentialParts.Length != 2 && credentialParts.Length != 1)
 				{
 					return false;
@@ -222,22 +222,22 @@ internal sealed class FtpSession : FtpClientBase {
 			if (url.Contains("/"))
 			{
 				index = url.IndexOf("/");
-				String hostPart = StringUtil.f(url, 0, index);
-				url = StringUtil.nf(url, index);
+				String hostPart = StringUtil.Substring(url, 0, index);
+				url = StringUtil.Substring(url, index);
 
 				index = hostPart.LastIndexOf(":");
 				bracketIndex = hostPart.LastIndexOf("]");
 				if ((index > 0) && (index > bracketIndex))
 				{
-					String portText = StringUtil.nf(hostPart, index + 1);
-					hostPart = StringUtil.f(hostPart, 0, index);
+					String portText = StringUtil.Substring(hostPart, index + 1);
+					hostPart = StringUtil.Substring(hostPart, 0, index);
 					port = int.Parse(portText);
 				}
 				
 				hostPart = hostPart.Trim();
 				if (hostPart.StartsWith("[") && hostPart.EndsWith("]"))
 				{
-					host = StringUtil.f(hostPart, 1, hostPart.Length - 1);
+					host = StringUtil.Substring(hostPart, 1, hostPart.Length - 1);
 					isIpv6 = true;
 				}
 				else
@@ -249,12 +249,12 @@ internal sealed class FtpSession : FtpClientBase {
 			if (url.Contains(";"))
 			{
 				index = url.LastIndexOf(";");
-				typeCode = StringUtil.nf(url, index + 1).Trim();
-				url = StringUtil.f(url, 0, index).Trim();
+				typeCode = StringUtil.Substring(url, index + 1).Trim();
+				url = StringUtil.Substring(url, 0, index).Trim();
 
 				if (typeCode.StartsWith("type"))
 				{
-					typeCode = StringUtil.nf(typeCode, 4).Trim();
+					typeCode = StringUtil.Substring(typeCode, 4).Trim();
 				}
 				else
 				{
@@ -262,7 +262,7 @@ internal sealed class FtpSession : FtpClientBase {
 				}
 				if (typeCode.StartsWith("="))
 				{
-					typeCode = StringUtil.nf(typeCode, 1).Trim();
+					typeCode = StringUtil.Substring(typeCode, 1).Trim();
 				}
 				else
 				{
@@ -271,7 +271,7 @@ internal sealed class FtpSession : FtpClientBase {
 				index = typeCode.IndexOf("+");
 				if (index >= 0)
 				{
-					typeCode = StringUtil.f(typeCode, 0, index);
+					typeCode = StringUtil.Substring(typeCode, 0, index);
 				}
 				typeCode = typeCode.ToLower();
 			}
@@ -280,12 +280,12 @@ internal sealed class FtpSession : FtpClientBase {
 			if (index == 0)
 			{
 				directory = "/";
-				fileName = StringUtil.nf(url, 1);
+				fileName = StringUtil.Substring(url, 1);
 			}
 			else
 			{
-				directory = StringUtil.f(url, 0, index);
-				fileName = StringUtil.nf(url, index + 1);
+				directory = StringUtil.Substring(url, 0, index);
+				fileName = StringUtil.Substring(url, index + 1);
 			}
 		}
 		catch (System.Exception)
@@ -540,9 +540,9 @@ internal sealed class FtpSession : FtpClientBase {
 		{
 			if (setting.x())
 			{
-				return StringUtil.nL(ignorableErrors, ",");
+				return StringUtil.Join(ignorableErrors, ",");
 			}
-			ignorableErrors = StringUtil.nr(setting.L(), ",");
+			ignorableErrors = StringUtil.Split(setting.L(), ",");
 		}
 		else if (setting.r("IgnoreDISSLHandshakeErrors"))
 		{
@@ -643,9 +643,9 @@ internal sealed class FtpSession : FtpClientBase {
 		{
 			if (setting.x())
 			{
-				return StringUtil.nL(ignoreEntries, ",");
+				return StringUtil.Join(ignoreEntries, ",");
 			}
-			ignoreEntries = StringUtil.Y(setting.L(), ",", true, false);
+			ignoreEntries = StringUtil.Split(setting.L(), ",", true, false);
 		}
 		else if (setting.r("CheckTotalEntry"))
 		{
@@ -948,18 +948,18 @@ internal sealed class FtpSession : FtpClientBase {
 		else
 		{
 			int separator = pattern.IndexOf("|");
-			String[] fields = StringUtil.w(StringUtil.f(pattern, 0, separator), ",", true);
+			String[] fields = StringUtil.Split(StringUtil.Substring(pattern, 0, separator), ",", true);
 			nameField = int.Parse(fields[0]);
 			sizeField = int.Parse(fields[1]);
 			dateField = int.Parse(fields[2]);
-			String[] typeParts = StringUtil.w(fields[3], "=", true);
+			String[] typeParts = StringUtil.Split(fields[3], "=", true);
 			typeField = int.Parse(typeParts[0]);
 			typeValue = "";
 			if (typeParts.Length > 1)
 			{
 				typeValue = typeParts[1];
 			}
-			dirEntryPatternParser = new ListRegex(StringUtil.nf(pattern, separator + 1), ListPatternFlags);
+			dirEntryPatternParser = new ListRegex(StringUtil.Substring(pattern, separator + 1), ListPatternFlags);
 		}
 		dirEntryPattern = pattern;
 	} // method setDirEntryPattern
@@ -1086,8 +1086,8 @@ internal sealed class FtpSession : FtpClientBase {
 				{
 					dataInterface.r(DataModeNone);
 				}
-				String replyCode = StringUtil.f(O, 0, 3);
-				if (StringUtil.nm(ignorableErrors, replyCode))
+				String replyCode = StringUtil.Substring(O, 0, 3);
+				if (StringUtil.Contains(ignorableErrors, replyCode))
 				{
 					throwOnError = false;
 				}
@@ -1176,7 +1176,7 @@ internal sealed class FtpSession : FtpClientBase {
 				}
 				end++;
 			}
-			currentDirectory = StringUtil.f(O, start, end);
+			currentDirectory = StringUtil.Substring(O, start, end);
 		}
 		return currentDirectory;
 	} // method getDirectory
@@ -1244,11 +1244,11 @@ internal sealed class FtpSession : FtpClientBase {
 	{
 		if (c().Length > 0)
 		{
-			if (!StringUtil.UN(address))
+			if (!StringUtil.IsNullOrEmpty(address))
 			{
 				if (extended)
 				{
-					String[] parts = StringUtil.Y(address, "|", true, true);
+					String[] parts = StringUtil.Split(address, "|", true, true);
 					if (parts.Length < 4)
 					{
 						return;
@@ -1264,7 +1264,7 @@ internal sealed class FtpSession : FtpClientBase {
 				}
 				else
 				{
-					String[] parts = StringUtil.w(address, ",", true);
+					String[] parts = StringUtil.Split(address, ",", true);
 					if (parts.Length < 6)
 					{
 						return;
@@ -1338,7 +1338,7 @@ internal sealed class FtpSession : FtpClientBase {
 			dataInterface.b(true);
 		}
 
-		if (!StringUtil.UN(dpu)) {
+		if (!StringUtil.IsNullOrEmpty(dpu)) {
 			dataInterface.KZ(KS());
 		}
 		dataInterface.E(useModeZ, modeZLevel);
@@ -1384,12 +1384,12 @@ internal sealed class FtpSession : FtpClientBase {
 						}
 					}
 
-					String address = StringUtil.f(O, openIndex, closeIndex);
+					String address = StringUtil.Substring(O, openIndex, closeIndex);
 					int dataPort = 0;
 					String dataHost = "";
 
 					if (extendedPassive) {
-						String[] parts = StringUtil.Y(address, "|", true, true);
+						String[] parts = StringUtil.Split(address, "|", true, true);
 						if (parts.Length < 4) {
 							String message = "FTP protocol error: invalid server response to EPSV command.";
 							throw new FtpException2(141, message);
@@ -1409,7 +1409,7 @@ internal sealed class FtpSession : FtpClientBase {
 							throw new FtpException2(141, message);
 						}
 					} else {
-						String[] parts = StringUtil.w(address, ",", true);
+						String[] parts = StringUtil.Split(address, ",", true);
 						if (parts.Length < 6) {
 							String message = "FTP protocol error: invalid server response to PASV command.";
 							throw new FtpException2(141, message);
@@ -1427,13 +1427,13 @@ internal sealed class FtpSession : FtpClientBase {
 						}
 
 						if (autoSelectDataIp) {
-							dataHost = FixPassiveIp(kY(), StringUtil.M(".", parts, 0, 4));
+							dataHost = FixPassiveIp(kY(), StringUtil.Join(".", parts, 0, 4));
 						}
 						else if (useRemoteHostForPassive) {
 							dataHost = kY();
 						}
 						else {
-							dataHost = StringUtil.M(".", parts, 0, 4);
+							dataHost = StringUtil.Join(".", parts, 0, 4);
 						}
 					}
 
@@ -1469,20 +1469,20 @@ internal sealed class FtpSession : FtpClientBase {
 				String address = activeModeAddress;
 				if (address == null || address.Length == 0) {
 					int dataPort = dataInterface.KI();
-					String dataHost = StringUtil.UN(activeModeIp) ? dataInterface.KS() : activeModeIp;
+					String dataHost = StringUtil.IsNullOrEmpty(activeModeIp) ? dataInterface.KS() : activeModeIp;
 					if (extendedPort) {
 						int protocol = 1;
 						if (mE()) {
 							protocol = 2;
 							int zoneIndex = dataHost.IndexOf("%");
 							if (zoneIndex > -1) {
-								dataHost = StringUtil.f(dataHost, 0, zoneIndex);
+								dataHost = StringUtil.Substring(dataHost, 0, zoneIndex);
 							}
 						}
 						address = "|" + protocol + "|" + dataHost + "|" + dataPort + "|";
 					} else {
-						String[] octets = StringUtil.w(dataHost, ".", true);
-						address = StringUtil.z(",", octets) + "," + dataPort / 256 + "," + dataPort % 256;
+						String[] octets = StringUtil.Split(dataHost, ".", true);
+						address = StringUtil.Join(",", octets) + "," + dataPort / 256 + "," + dataPort % 256;
 					}
 				}
 
@@ -1536,9 +1536,9 @@ internal sealed class FtpSession : FtpClientBase {
 			return hostAddress;
 		}
 
-		String[] octets = StringUtil.w(passiveAddress, ".", true);
-		int first = StringUtil.P(octets[0]);
-		int second = StringUtil.P(octets[1]);
+		String[] octets = StringUtil.Split(passiveAddress, ".", true);
+		int first = StringUtil.ToInt(octets[0]);
+		int second = StringUtil.ToInt(octets[1]);
 		
 		if (first == 10 || (first == 172 && second > 15 && second < 32) ||
 		 (first == 192 && second == 168)) {
@@ -1573,7 +1573,7 @@ internal sealed class FtpSession : FtpClientBase {
 			IssueCommand("AUTH", sslRequested ? "SSL" : "TLS");
 			kH();
 			if (sslRequested == false) {
-				if (StringUtil.UN(virtualHostName) == false) {
+				if (StringUtil.IsNullOrEmpty(virtualHostName) == false) {
 					IssueCommand("HOST", virtualHostName);
 					hostSent = true;
 				}
@@ -1598,7 +1598,7 @@ internal sealed class FtpSession : FtpClientBase {
 			HandleResponse(false);
 		}
 
-		if (hostSent == false && StringUtil.UN(virtualHostName) == false) {
+		if (hostSent == false && StringUtil.IsNullOrEmpty(virtualHostName) == false) {
 			IssueCommand("HOST", virtualHostName);
 		}
 	} // method _startConnect
@@ -1619,7 +1619,7 @@ internal sealed class FtpSession : FtpClientBase {
 				if (loginUser.Length == 0) {
 					int atIndex = user.IndexOf("@");
 					if (atIndex > -1) {
-						loginUser = StringUtil.f(user, 0, atIndex);
+						loginUser = StringUtil.Substring(user, 0, atIndex);
 					}
 					else {
 						loginUser = user;
@@ -1929,7 +1929,7 @@ internal sealed class FtpSession : FtpClientBase {
 					if (calculatePercentDone) {
 				    try {
 		        	IssueCommand("SIZE", remoteFile);
-		        	dso[1].V = long.Parse(StringUtil.nf(O, 4));
+		        	dso[1].V = long.Parse(StringUtil.Substring(O, 4));
 						}
 						catch (FtpException2)
 						{
@@ -2043,7 +2043,7 @@ internal sealed class FtpSession : FtpClientBase {
 				{ /* MLST */
 					IssueCommand("MLST", remoteFile);
 		  		if (multilineResponse.Length > 3 && multilineResponse[0] == ' ') {
-		    		HandleEntry(StringUtil.f(multilineResponse, 1, multilineResponse.Length - "\r\n".Length), DataModeMachineList);
+		    		HandleEntry(StringUtil.Substring(multilineResponse, 1, multilineResponse.Length - "\r\n".Length), DataModeMachineList);
 		  		}
 				}
 				else
@@ -2066,7 +2066,7 @@ internal sealed class FtpSession : FtpClientBase {
 				{ /* MLST */
  					IssueCommand("MLST", remoteFile);
 		  			if (multilineResponse.Length > 3 && multilineResponse[0] == ' ') {
-		    			HandleEntry(StringUtil.f(multilineResponse, 1, multilineResponse.Length - "\r\n".Length), DataModeMachineList);
+		    			HandleEntry(StringUtil.Substring(multilineResponse, 1, multilineResponse.Length - "\r\n".Length), DataModeMachineList);
 		  			}
 				}
 				else
@@ -2212,12 +2212,12 @@ internal sealed class FtpSession : FtpClientBase {
 					{
 						IssueCommand("MDTM", remoteFile);
 						
-			    String timeText = StringUtil.nf(O, 4);
+			    String timeText = StringUtil.Substring(O, 4);
 			    int dotIndex = timeText.IndexOf(".");
 			    int fraction = 0;
 			    if (dotIndex > 0) {
-			      fraction = int.Parse(StringUtil.nf(timeText, dotIndex + 1));
-			      timeText = StringUtil.f(timeText, 0, dotIndex);
+			      fraction = int.Parse(StringUtil.Substring(timeText, dotIndex + 1));
+			      timeText = StringUtil.Substring(timeText, 0, dotIndex);
 			    }
 			    if (timeText.Length == 14) {
 			      System.DateTime fileTime = System.DateTime.ParseExact(timeText, "yyyyMMddHHmmss", null);
@@ -2325,15 +2325,15 @@ internal sealed class FtpSession : FtpClientBase {
 				do {
 					separator = rest.IndexOf(";");
 					if (separator < 0 || rest[0] == ' ') {
-						fileName = StringUtil.nf(rest, 1);
+						fileName = StringUtil.Substring(rest, 1);
 						break;
 					}
-					String fact = StringUtil.f(rest, 0, separator);
-					rest = StringUtil.nf(rest, separator + 1);
+					String fact = StringUtil.Substring(rest, 0, separator);
+					rest = StringUtil.Substring(rest, separator + 1);
 					int equalsIndex = fact.IndexOf("=");
 					if (equalsIndex > 0) {
-						String factName = StringUtil.f(fact, 0, equalsIndex);
-						String factValue = StringUtil.nf(fact, equalsIndex + 1);
+						String factName = StringUtil.Substring(fact, 0, equalsIndex);
+						String factValue = StringUtil.Substring(fact, equalsIndex + 1);
 						factName = factName.ToLower();
 						factValue = factValue.ToLower();
 
@@ -2374,14 +2374,14 @@ internal sealed class FtpSession : FtpClientBase {
 				fileName = dirEntryParser.T();
 			}
 			else if ((match = unixListRegex.Q(line)).V()) {
-				isDirectory = StringUtil.nw(match.Y(1), "d");
+				isDirectory = StringUtil.EqualsOrdinal(match.Y(1), "d");
 				fileSize = long.Parse(match.Y(2));
 				fileTime = match.Y(3);
 				fileName = match.Y(4);
 			} 
 			else if ((match = dosListRegex.Q(line)).V()) {
 				fileTime = match.Y(1);
-				isDirectory = StringUtil.nw(match.Y(2), "<DIR>");
+				isDirectory = StringUtil.EqualsOrdinal(match.Y(2), "<DIR>");
 				if (isDirectory == false) {
 					fileSize = long.Parse(ListRegex.N(match.Y(2), ",", ""));
 				}

@@ -121,7 +121,7 @@ namespace RssDataProvider
                         num = als.X() - 2;
                         if (als.i(num).Equals("["))
                         {
-                            PushSegment("[", JsonText.Xe(als.H(num)), "]");
+                            PushSegment("[", JsonText.FromInt(als.H(num)), "]");
                         }
                         else
                         {
@@ -140,7 +140,7 @@ namespace RssDataProvider
                     num = als.X() - 2;
                     if (als.i(num).Equals("["))
                     {
-                        PushSegment("[", JsonText.Xe(als.H(num)), "]");
+                        PushSegment("[", JsonText.FromInt(als.H(num)), "]");
                     }
                     else
                     {
@@ -181,11 +181,11 @@ namespace RssDataProvider
             try
             {
                 base.OnEndProperty(d);
-                if (!JsonText.XO(d))
+                if (!JsonText.IsNullOrEmpty(d))
                 {
                     PopSegment();
                 }
-                if (emitRow && all.u() && JsonText.XO(d) && W.s() == all.o().Length)
+                if (emitRow && all.u() && JsonText.IsNullOrEmpty(d) && W.s() == all.o().Length)
                 {
                     WriteIndexes(false);
                 }
@@ -204,7 +204,7 @@ namespace RssDataProvider
         {
             string text;
 
-            if (endsWithBracket && JsonText.XO(d))
+            if (endsWithBracket && JsonText.IsNullOrEmpty(d))
             {
                 int num = als.X() - 1;
                 // Example: a currentPath of "/a/b" at array index 3 gives the lookup key
@@ -262,7 +262,7 @@ namespace RssDataProvider
                 settings.CU(true);
                 settings.CK(all.P());
                 settings.Cp(all.x());
-                if (rowMode != 2 || JsonText.XO(countPrefix) || countOrdinal >= 0 && !JsonText.XO(settings.CC(countOrdinal)))
+                if (rowMode != 2 || JsonText.IsNullOrEmpty(countPrefix) || countOrdinal >= 0 && !JsonText.IsNullOrEmpty(settings.CC(countOrdinal)))
                 {
                     if (alt == null)
                     {
@@ -357,18 +357,18 @@ namespace RssDataProvider
                 }
                 if ((obj.Length + (pendingBracket ? 2 : 0)) == all.o().Length)
                 {
-                    if (!JsonText.XO(countPrefix))
+                    if (!JsonText.IsNullOrEmpty(countPrefix))
                     {
                         // Example: an obj of "/feed" with countPrefix "n" and lastKey "item" gives
                         // the column "/feed/nitem", holding counters[0].
                         string text = obj + "/" + countPrefix + lastKey;
                         if (base.y.ContainsKey(text))
                         {
-                            all.q(text, (string)base.y.T(text), JsonText.Xe(counters[0]));
+                            all.q(text, (string)base.y.T(text), JsonText.FromInt(counters[0]));
                         }
                         else
                         {
-                            all.q(text, countPrefix + lastKey, JsonText.Xe(counters[0]));
+                            all.q(text, countPrefix + lastKey, JsonText.FromInt(counters[0]));
                         }
                     }
                     counters[1]++;
@@ -376,7 +376,7 @@ namespace RssDataProvider
                     if (base.y.ContainsKey(j))
                     {
                         string text2 = (string)base.y.T(j);
-                        all.q(j, text2, JsonText.Xe(counters[1]));
+                        all.q(j, text2, JsonText.FromInt(counters[1]));
                         // countOrdinal is resolved only once: the first time the counter's column
                         // name is found in the row's column map.
                         if ((countOrdinal < 0 && all.x().ContainsKey(text2)))
@@ -386,7 +386,7 @@ namespace RssDataProvider
                     }
                     else
                     {
-                        all.q(j, lastKey, JsonText.Xe(counters[1]));
+                        all.q(j, lastKey, JsonText.FromInt(counters[1]));
                         if ((countOrdinal < 0 && all.x().ContainsKey(lastKey)))
                         {
                             countOrdinal = (int)all.x().T(lastKey);
@@ -398,19 +398,19 @@ namespace RssDataProvider
                     // Replaces the last segment of obj with the shared placeholder
                     // JsonStreamState.x. Items whose path differs only in that final name still
                     // count against the row path.
-                    string j2 = StringHelper.D(obj, 0, obj.LastIndexOf("/")) + "/" + JsonStreamState.x;
+                    string j2 = StringHelper.Substring(obj, 0, obj.LastIndexOf("/")) + "/" + JsonStreamState.x;
                     if (all.o().Equals(j2))
                     {
-                        if (!JsonText.XO(countPrefix))
+                        if (!JsonText.IsNullOrEmpty(countPrefix))
                         {
                             string text = all.o() + "/" + countPrefix + lastKey;
                             if (base.y.ContainsKey(text))
                             {
-                                all.q(text, (string)base.y.T(text), JsonText.Xe(counters[0]));
+                                all.q(text, (string)base.y.T(text), JsonText.FromInt(counters[0]));
                             }
                             else
                             {
-                                all.q(text, countPrefix + lastKey, JsonText.Xe(counters[0]));
+                                all.q(text, countPrefix + lastKey, JsonText.FromInt(counters[0]));
                             }
                         }
                         counters[1]++;
@@ -418,7 +418,7 @@ namespace RssDataProvider
                         if (base.y.ContainsKey(j))
                         {
                             string text3 = (string)base.y.T(j);
-                            all.q(j, text3, JsonText.Xe(counters[1]));
+                            all.q(j, text3, JsonText.FromInt(counters[1]));
                             if ((countOrdinal < 0 && all.x().ContainsKey(text3)))
                             {
                                 countOrdinal = (int)all.x().T(text3);
@@ -426,7 +426,7 @@ namespace RssDataProvider
                         }
                         else
                         {
-                            all.q(j, lastKey, JsonText.Xe(counters[1]));
+                            all.q(j, lastKey, JsonText.FromInt(counters[1]));
                             if ((countOrdinal < 0 && all.x().ContainsKey(lastKey)))
                             {
                                 countOrdinal = (int)all.x().T(lastKey);
@@ -480,11 +480,11 @@ namespace RssDataProvider
                 }
                 if (base.y.ContainsKey(obj2))
                 {
-                    all.q(obj2, (string)base.y.T(obj2), JsonText.Xe(counters[num2]));
+                    all.q(obj2, (string)base.y.T(obj2), JsonText.FromInt(counters[num2]));
                 }
                 else
                 {
-                    all.q(obj2, counterNames[num2], JsonText.Xe(counters[num2]));
+                    all.q(obj2, counterNames[num2], JsonText.FromInt(counters[num2]));
                 }
             }
         }

@@ -83,7 +83,7 @@ namespace RssDataProvider
             {
                 try
                 {
-                    // Token kind 5 clears the value and kind 2 passes it through JsonText.HO;
+                    // Token kind 5 clears the value and kind 2 passes it through JsonText.Trim;
                     // other kinds keep the raw text. Which JSON types these numbers stand for is
                     // set in the token reader.
                     if ((tokenStack.t() == 5))
@@ -92,7 +92,7 @@ namespace RssDataProvider
                     }
                     else if ((tokenStack.t() == 2))
                     {
-                        pendingValue = JsonText.HO(b, true);
+                        pendingValue = JsonText.Trim(b, true);
                     }
                     else
                     {
@@ -242,7 +242,7 @@ namespace RssDataProvider
                             return;
                         }
                     }
-                    else if (JsonText.XO(b) || (tokenStack.t() != 0 && tokenStack.t() != 1))
+                    else if (JsonText.IsNullOrEmpty(b) || (tokenStack.t() != 0 && tokenStack.t() != 1))
                     {
                         if (!contextStack.j())
                         {
@@ -272,14 +272,14 @@ namespace RssDataProvider
                         FlushHeaderRows();
                         // Headers count as complete once the header and key paths match or no key
                         // path is set. After that, values go to data rows.
-                        if ((JsonText.XO(lastKeyPath) || lastKeyPath.Equals(previousPath)))
+                        if ((JsonText.IsNullOrEmpty(lastKeyPath) || lastKeyPath.Equals(previousPath)))
                         {
                             rowEmitted = true;
                         }
                     }
-                    else if (rowTarget.u() && ((lowerCaseColumns && JsonText.wH(rowTarget.o(), path + "/" + JsonStreamState.x)) || rowTarget.o().Equals(path)))
+                    else if (rowTarget.u() && ((lowerCaseColumns && JsonText.MatchesPattern(rowTarget.o(), path + "/" + JsonStreamState.x)) || rowTarget.o().Equals(path)))
                     {
-                        if (JsonText.XO(arrayColumn) || !b.Equals("}"))
+                        if (JsonText.IsNullOrEmpty(arrayColumn) || !b.Equals("}"))
                         {
                             rowTarget.G();
                             // -1 makes the first item increment land on ordinal 0.
@@ -307,7 +307,7 @@ namespace RssDataProvider
                 }
                 return;
             }
-            if (JsonText.XO(b))
+            if (JsonText.IsNullOrEmpty(b))
             {
                 flag = true;
                 if (rowOutput.u() && path.Equals(rowOutput.o()))
@@ -328,11 +328,11 @@ namespace RssDataProvider
                     columnOrdinal++;
                 }
             }
-            else if (rowTarget.u() && !JsonText.XO(arrayColumn))
+            else if (rowTarget.u() && !JsonText.IsNullOrEmpty(arrayColumn))
             {
                 // In array-column mode, only items of that column advance the ordinal. Any other
                 // property is popped and ignored.
-                if (lowerCaseColumns && JsonText.wH(arrayColumn, path))
+                if (lowerCaseColumns && JsonText.MatchesPattern(arrayColumn, path))
                 {
                     columnOrdinal++;
                 }
@@ -352,7 +352,7 @@ namespace RssDataProvider
                 // moves up one level and the search is tried there.
                 if ((!rowOutput.u() && columnNames.E() == 0))
                 {
-                    previousPath = StringHelper.D(previousPath, 0, previousPath.LastIndexOf('/'));
+                    previousPath = StringHelper.Substring(previousPath, 0, previousPath.LastIndexOf('/'));
                     rowOutput.i(previousPath);
                 }
                 else
@@ -428,7 +428,7 @@ namespace RssDataProvider
                         {
                             throw new FtpException("JsonStreamRow", "Invalid column index (" + columnOrdinal + ") for the identified columns (size = " + columnNames.E() + ").");
                         }
-                        if (lowerCaseColumns && !JsonText.XO(arrayColumn))
+                        if (lowerCaseColumns && !JsonText.IsNullOrEmpty(arrayColumn))
                         {
                             rowTarget.q(arrayColumn + "[" + columnOrdinal + "]", columnNames.M(columnOrdinal), e);
                         }
@@ -451,7 +451,7 @@ namespace RssDataProvider
             {
                 text = (string)aliasMap.T(text);
             }
-            else if ((!JsonText.XO(namePrefix)))
+            else if ((!JsonText.IsNullOrEmpty(namePrefix)))
             {
                 text = namePrefix + ":" + text;
             }
@@ -560,7 +560,7 @@ namespace RssDataProvider
             pathMarks = array;
         }
         /// <summary>
-        /// Maps a path to the configured key it matches under JsonText.wH and caches the match in
+        /// Maps a path to the configured key it matches under JsonText.MatchesPattern and caches the match in
         /// renamedKeys. When the key ends with the placeholder x, the E test must also pass. Paths
         /// that match nothing resolve to an empty string, which never equals currentKey.
         /// </summary>
@@ -573,7 +573,7 @@ namespace RssDataProvider
             }
             else
             {
-                if (JsonText.wH(currentKey, b) &&
+                if (JsonText.MatchesPattern(currentKey, b) &&
                     (!currentKey.EndsWith(JsonStreamState.x) || E(b, currentKey)))
                 {
                     renamedKeys.Q(b, currentKey);

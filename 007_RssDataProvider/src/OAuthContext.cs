@@ -308,7 +308,7 @@ namespace RssDataProvider
             {
                 value = "";
             }
-            cond1 = StringUtil2.XO(value);
+            cond1 = StringUtil2.IsNullOrEmpty(value);
             if (!cond1)
             {
                 value = value.ToUpper();
@@ -558,7 +558,7 @@ namespace RssDataProvider
         }
         public void SetJwtCertStoreTypeByName(string value)
         {
-            int val = StringUtil2.Je(value);
+            int val = StringUtil2.ToInt(value, 0);
             bool cond1 = (value == null);
             if (!cond1)
             {
@@ -788,9 +788,9 @@ namespace RssDataProvider
             oAuthContext.SetSignMethod(configuration.vI("sign_method"));
             oAuthContext.SetGrantType(configuration.vI("grant_type"));
             oAuthContext.SetPostData(configuration.vI("post_data"));
-            oAuthContext.SetParameters(StringUtil2.wO(configuration.vU(), "param:*"));
+            oAuthContext.SetParameters(StringUtil2.GetPrefixedValues(configuration.vU(), "param:*"));
             {
-                if (!StringUtil2.XO(configuration.vI("state")))
+                if (!StringUtil2.IsNullOrEmpty(configuration.vI("state")))
                 {
                     oAuthContext.GetParameters().Q("state", configuration.vI("state"));
                 }
@@ -803,9 +803,9 @@ namespace RssDataProvider
 
             oAuthContext.SetLogFile(configuration.vI("logfile"));
             oAuthContext.SetVerbosity(configuration.vI("verbosity"));
-            oAuthContext.SetHideRequestFromLogFile(StringUtil2.CQ(configuration.vI("hiderequestfromlogfile"), false));
+            oAuthContext.SetHideRequestFromLogFile(StringUtil2.ToBoolean(configuration.vI("hiderequestfromlogfile"), false));
 
-            oAuthContext.SetUseJwt(StringUtil2.CQ(configuration.vI("oauth_use_jwt"), false));
+            oAuthContext.SetUseJwt(StringUtil2.ToBoolean(configuration.vI("oauth_use_jwt"), false));
             oAuthContext.SetJwtIssuer(configuration.vI("jwt_issuer"));
             oAuthContext.SetJwtSubject(configuration.vI("jwt_subject"));
             oAuthContext.SetJwtAudience(configuration.vI("jwt_audience"));
@@ -816,9 +816,9 @@ namespace RssDataProvider
             oAuthContext.SetJwtCertStore(configuration.vI("jwt_cert_store"));
             oAuthContext.SetJwtCertStorePassword(configuration.vI("jwt_cert_store_password"));
             oAuthContext.SetJwtCertSubject(configuration.vI("jwt_cert_subject"));
-            oAuthContext.SetJwtValidityTime(StringUtil2.Cv(configuration.vI("jwt_validity_time"), 3600));
+            oAuthContext.SetJwtValidityTime(StringUtil2.ToInt(configuration.vI("jwt_validity_time"), 3600));
 
-            oAuthContext.SetWebServerTimeout(StringUtil2.Cv(configuration.vI("webservertimeout"), 120));
+            oAuthContext.SetWebServerTimeout(StringUtil2.ToInt(configuration.vI("webservertimeout"), 120));
 
             oAuthContext.SetSslCert(configuration.vI("SSLCert"));
         
@@ -862,9 +862,9 @@ namespace RssDataProvider
             oAuthContext.SetSignMethod(configuration.CC("sign_method"));
             oAuthContext.SetGrantType(configuration.CC("grant_type"));
             oAuthContext.SetPostData(configuration.CC("post_data"));
-            oAuthContext.SetParameters(StringUtil2.wO(configuration, "param:*"));
+            oAuthContext.SetParameters(StringUtil2.GetPrefixedValues(configuration, "param:*"));
             {
-                if (!StringUtil2.XO(configuration.CC("state")))
+                if (!StringUtil2.IsNullOrEmpty(configuration.CC("state")))
                 {
                     oAuthContext.GetParameters().Q("state", configuration.CC("state"));
                 }
@@ -877,20 +877,20 @@ namespace RssDataProvider
 
             oAuthContext.SetLogFile(configuration.CC("logfile"));
             oAuthContext.SetVerbosity(configuration.CC("verbosity"));
-            oAuthContext.SetHideRequestFromLogFile(StringUtil2.CQ(configuration.CC("hiderequestfromlogfile"), false));
+            oAuthContext.SetHideRequestFromLogFile(StringUtil2.ToBoolean(configuration.CC("hiderequestfromlogfile"), false));
 
-            oAuthContext.SetUseJwt(StringUtil2.CQ(configuration.CC("oauth_use_jwt"), false));
+            oAuthContext.SetUseJwt(StringUtil2.ToBoolean(configuration.CC("oauth_use_jwt"), false));
             oAuthContext.SetJwtIssuer(configuration.CC("jwt_issuer"));
             oAuthContext.SetJwtSubject(configuration.CC("jwt_subject"));
             oAuthContext.SetJwtAudience(configuration.CC("jwt_audience"));
             oAuthContext.SetJwtScope(configuration.CC("jwt_scope"));
             oAuthContext.SetJwtSignatureAlgorithm(configuration.CC("jwt_signature_algorithm"));
 
-            oAuthContext.SetJwtCertStoreType(StringUtil2.Cv(configuration.CC("jwt_cert_store_type"), 0));
+            oAuthContext.SetJwtCertStoreType(StringUtil2.ToInt(configuration.CC("jwt_cert_store_type"), 0));
             oAuthContext.SetJwtCertStore(configuration.CC("jwt_cert_store"));
             oAuthContext.SetJwtCertStorePassword(configuration.CC("jwt_cert_store_password"));
             oAuthContext.SetJwtCertSubject(configuration.CC("jwt_cert_subject"));
-            oAuthContext.SetJwtValidityTime(StringUtil2.Cv(configuration.CC("jwt_validity_time"), 3600));
+            oAuthContext.SetJwtValidityTime(StringUtil2.ToInt(configuration.CC("jwt_validity_time"), 3600));
 
             oAuthContext.SetSslCert(configuration.CC("SSLCert"));
 
@@ -993,7 +993,7 @@ namespace RssDataProvider
             if (cond1)
             {
                 string sVal = this.translations.h(message);
-                cond1 = StringUtil2.XO(sVal);
+                cond1 = StringUtil2.IsNullOrEmpty(sVal);
                 if (!cond1)
                 {
                     text = sVal;

@@ -34,7 +34,7 @@ namespace RssDataProvider
 			if ((reader.h() & 3) == 3)
 			{
 				int unusedBits = array[0];
-				reader = new Asn1Writer(StringUtil.Y(array, 1, array.Length - 1));
+				reader = new Asn1Writer(StringUtil.CopyRange(array, 1, array.Length - 1));
 				reader.o();
 				array = reader.pE();
 			}

@@ -58,8 +58,8 @@ internal sealed class BinaryOperation : ExpressionNode
 			return "#Error!";
 		}
 		return EvaluateStrings(
-			ExpressionNode.f(rightValue) ? JsonText.XA(ExpressionNode.j(rightValue)) : rightValue.ToString(),
-			ExpressionNode.f(leftValue) ? JsonText.XA(ExpressionNode.j(leftValue)) : leftValue.ToString());
+			ExpressionNode.f(rightValue) ? JsonText.FromDouble(ExpressionNode.j(rightValue)) : rightValue.ToString(),
+			ExpressionNode.f(leftValue) ? JsonText.FromDouble(ExpressionNode.j(leftValue)) : leftValue.ToString());
 	}
     private object EvaluateStrings(string right, string left)
 	{
@@ -89,21 +89,21 @@ internal sealed class BinaryOperation : ExpressionNode
 			try
 			{
 				// AND and OR first try parsing both sides as booleans. If that throws, any value
-				// that is not empty by JsonText.XO counts as true.
-				return JsonText.CQ(left, false) && JsonText.CQ(right, false) ? 1 : 0;
+				// that is not empty by JsonText.IsNullOrEmpty counts as true.
+				return JsonText.ToBoolean(left, false) && JsonText.ToBoolean(right, false) ? 1 : 0;
 			}
 			catch (Exception)
 			{
-				return !JsonText.XO(left) && !JsonText.XO(right) ? 1 : 0;
+				return !JsonText.IsNullOrEmpty(left) && !JsonText.IsNullOrEmpty(right) ? 1 : 0;
 			}
 		case OpOr:
 			try
 			{
-				return JsonText.CQ(left, false) || JsonText.CQ(right, false) ? 1 : 0;
+				return JsonText.ToBoolean(left, false) || JsonText.ToBoolean(right, false) ? 1 : 0;
 			}
 			catch (Exception)
 			{
-				return !JsonText.XO(left) || !JsonText.XO(right) ? 1 : 0;
+				return !JsonText.IsNullOrEmpty(left) || !JsonText.IsNullOrEmpty(right) ? 1 : 0;
 			}
 		default:
 			return "#Error!";
@@ -185,14 +185,14 @@ internal sealed class Tokenizer
     private int options = 0;
     public Tokenizer(string expression, int options)
 	{
-		text = JsonText.XR(expression);
+		text = JsonText.CheckNull(expression);
 		this.position = 0;
 		this.tokenState = TokenNone;
 		this.options = options;
 	}
     public bool HasMoreCharacters()
 	{
-		return !JsonText.XO(text) && this.position < text.Length;
+		return !JsonText.IsNullOrEmpty(text) && this.position < text.Length;
 	}
     public string ReadToken()
 	{
@@ -373,7 +373,7 @@ internal sealed class Tokenizer
 		{
 			return false;
 		}
-		if (!StringHelper.D(text, this.position, this.position + length).ToLower().Equals(keyword.ToLower()))
+		if (!StringHelper.Substring(text, this.position, this.position + length).ToLower().Equals(keyword.ToLower()))
 		{
 			return false;
 		}
@@ -543,7 +543,7 @@ internal class FieldTypeCache
 		}
 		FieldTypeDetector detector = new FieldTypeDetector(column, detectBoolean, detectCurrency, detectDate, detectDateTime, detectDouble, detectInteger, detectLong, trackLength);
 		detector.SetPercentAllowed(percentAllowed);
-		if (!JsonText.XO(culture))
+		if (!JsonText.IsNullOrEmpty(culture))
 		{
 			detector.SetCulture(culture);
 		}
@@ -623,7 +623,7 @@ internal class FieldTypeDetector
 	}
     public void SetCulture(string cultureName)
 	{
-		if (JsonText.XO(cultureName))
+		if (JsonText.IsNullOrEmpty(cultureName))
 		{
 			culture = CultureInfo.InvariantCulture.ToString();
 		}
@@ -640,7 +640,7 @@ internal class FieldTypeDetector
 	}
     public string Detect(string value)
 	{
-		if (!JsonText.XO(value))
+		if (!JsonText.IsNullOrEmpty(value))
 		{
 			if (trackLength && value.Length > maxLength)
 			{
@@ -678,12 +678,12 @@ internal class FieldTypeDetector
 					if ((c >= 'A' && c <= 'Z') || (c >= 'a' && c <= 'z'))
 					{
 						// A t or f letter keeps boolean only for a one-letter value or for exactly
-						// "true" or "false", as matched by StringHelper.P.
+						// "true" or "false", as matched by StringHelper.EqualsIgnoreCase.
 						if (isBoolean)
 						{
 							if (c == 't' || c == 'T' || c == 'f' || c == 'F')
 							{
-								if (value.Length > 1 && !StringHelper.P(value, "true") && !StringHelper.P(value, "false"))
+								if (value.Length > 1 && !StringHelper.EqualsIgnoreCase(value, "true") && !StringHelper.EqualsIgnoreCase(value, "false"))
 								{
 									isBoolean = false;
 								}
@@ -886,14 +886,14 @@ internal class FieldTypeDetector
 				{
 					try
 					{
-						cultureInfo = !JsonText.XO(culture) ? CultureInfo.GetCultureInfo(culture) : CultureInfo.InvariantCulture;
+						cultureInfo = !JsonText.IsNullOrEmpty(culture) ? CultureInfo.GetCultureInfo(culture) : CultureInfo.InvariantCulture;
 						ValueParser parsed = parser.p(value, format, false, true, true, cultureInfo, true);
-						// The first parsed value whose text before a comma passes JsonText.AS
+						// The first parsed value whose text before a comma passes JsonText.IsNumber
 						// clears both date flags. That check runs once per detector, because
 						// checkCommaPrefix is then cleared.
 						if (checkCommaPrefix)
 						{
-							if (value.IndexOf(',') > 0 && JsonText.AS(value.Substring(0, value.IndexOf(','))))
+							if (value.IndexOf(',') > 0 && JsonText.IsNumber(value.Substring(0, value.IndexOf(','))))
 							{
 								isDate = false;
 								isDateTime = false;
@@ -914,7 +914,7 @@ internal class FieldTypeDetector
 			}
 			else
 			{
-				cultureInfo = !JsonText.XO(culture) ? CultureInfo.GetCultureInfo(culture) : CultureInfo.InvariantCulture;
+				cultureInfo = !JsonText.IsNullOrEmpty(culture) ? CultureInfo.GetCultureInfo(culture) : CultureInfo.InvariantCulture;
 				DateTime parsedDate;
 				if (DateTime.TryParse(value, cultureInfo, DateTimeStyles.AssumeLocal, out parsedDate))
 				{
@@ -924,7 +924,7 @@ internal class FieldTypeDetector
 					}
 					if (checkCommaPrefix)
 					{
-						if (value.IndexOf(',') > 0 && JsonText.AS(value.Substring(0, value.IndexOf(','))))
+						if (value.IndexOf(',') > 0 && JsonText.IsNumber(value.Substring(0, value.IndexOf(','))))
 						{
 							isDate = false;
 							isDateTime = false;
@@ -993,7 +993,7 @@ internal class FieldTypeDetector
 		isDateTime = false;
 		isBoolean = false;
 		string type = declaredType.ToLower();
-		if (!StringHelper.P(type, "string"))
+		if (!StringHelper.EqualsIgnoreCase(type, "string"))
 		{
 			if (type.Equals("int") || type.Equals("integer") || type.Equals("int32"))
 			{
@@ -1221,13 +1221,13 @@ internal class Utf8ByteBuffer
 		// Only the complete prefix is decoded, as UTF-8 whatever SetEncoding chose. The held-back
 		// bytes stay at the front of the buffer so a character split across reads joins its
 		// remaining bytes on the next append.
-		string text = JsonText.v(buffer, 0, this.length - incomplete, "utf-8");
+		string text = JsonText.GetString(buffer, 0, this.length - incomplete, "utf-8");
 		RemoveRange(0, this.length - incomplete);
 		return text;
 	}
     public string ToText()
 	{
-		return JsonText.v(buffer, 0, this.length, this.encoding);
+		return JsonText.GetString(buffer, 0, this.length, this.encoding);
 	}
 }
 

@@ -65,11 +65,11 @@ namespace RssDataProvider
         {
           if (newName != null && newName.Length > this.maxNameLength)
           {
-            newName = StringHelper.D(newName, 0, this.maxNameLength);
+            newName = StringHelper.Substring(newName, 0, this.maxNameLength);
           }
         }
         bool changed = false;
-        if (!JsonText.CG(catalog, newCatalog) || !JsonText.CG(schema, newSchema) || !JsonText.CG(name, newName))
+        if (!JsonText.EqualsIgnoreCase(catalog, newCatalog) || !JsonText.EqualsIgnoreCase(schema, newSchema) || !JsonText.EqualsIgnoreCase(name, newName))
         {
           changed = true;
         }
@@ -205,7 +205,7 @@ namespace RssDataProvider
       {
         // Alias rules apply only to select-list columns. A null catalog, schema, table or column
         // matches anything.
-        return context == 1 && ((this.catalog == null || JsonText.CG(catalogName, this.catalog)) && ((this.schema == null || JsonText.CG(schemaName, this.schema)) && ((this.table == null || JsonText.CG(tableName, this.table)) && (this.column == null || JsonText.CG(columnName, this.column)))));
+        return context == 1 && ((this.catalog == null || JsonText.EqualsIgnoreCase(catalogName, this.catalog)) && ((this.schema == null || JsonText.EqualsIgnoreCase(schemaName, this.schema)) && ((this.table == null || JsonText.EqualsIgnoreCase(tableName, this.table)) && (this.column == null || JsonText.EqualsIgnoreCase(columnName, this.column)))));
       }
       private string catalog;
       private string schema;
@@ -226,7 +226,7 @@ namespace RssDataProvider
       {
         // Rename rules apply in every context. A null catalog, schema or table matches anything,
         // but the column name is always compared.
-        return !((this.catalog != null && !JsonText.CG(catalogName, this.catalog)) || (this.schema != null && !JsonText.CG(schemaName, this.schema)) || (this.table != null && !JsonText.CG(tableName, this.table)) || (!JsonText.CG(columnName, this.column)));
+        return !((this.catalog != null && !JsonText.EqualsIgnoreCase(catalogName, this.catalog)) || (this.schema != null && !JsonText.EqualsIgnoreCase(schemaName, this.schema)) || (this.table != null && !JsonText.EqualsIgnoreCase(tableName, this.table)) || (!JsonText.EqualsIgnoreCase(columnName, this.column)));
       }
       protected internal override SqlColumn ApplyTo(SqlColumn column)
       {

@@ -15,7 +15,7 @@ namespace RssDataProvider
             {
                 throw new CacheException("XPathHelper", "XPath handler must be set");
             }
-            if (StringUtil2.XO(d))
+            if (StringUtil2.IsNullOrEmpty(d))
             {
                 k = null;
             }
@@ -81,7 +81,7 @@ namespace RssDataProvider
                 throw new CacheException("XPathHelper", "XPath handler must be set");
             }
             g = new StringList<string>();
-            if (StringUtil2.XO(d))
+            if (StringUtil2.IsNullOrEmpty(d))
             {
                 am = g;
             }
@@ -101,7 +101,7 @@ namespace RssDataProvider
                 }
                 else
                 {
-                    l = StringUtil2.Cm(b.Ud(), "/");
+                    l = StringUtil2.IfEmpty(b.Ud(), "/");
                     m = k.StartsWith("/");
                     n = null;
                     r = null;
@@ -222,7 +222,7 @@ namespace RssDataProvider
                                     // predicates, where the text between the brackets passes AS;
                                     // such a step is taken directly instead of scanning the
                                     // children.
-                                    af = ae.Kind == 0 && ae.Name != null && (ae.Predicates == null || ae.Predicates.E() <= 0) && (ae.Name.Contains("[") && ae.Name.EndsWith("]")) && StringUtil2.AS(StringUtil.D(ae.Name, ae.Name.IndexOf('[') + 1, ae.Name.Length - 1));
+                                    af = ae.Kind == 0 && ae.Name != null && (ae.Predicates == null || ae.Predicates.E() <= 0) && (ae.Name.Contains("[") && ae.Name.EndsWith("]")) && StringUtil2.IsNumber(StringUtil.Substring(ae.Name, ae.Name.IndexOf('[') + 1, ae.Name.Length - 1));
                                     for (aa = 0; aa < ad.E(); aa++)
                                     {
                                         ag = ad.k(aa);
@@ -374,7 +374,7 @@ namespace RssDataProvider
                     if (k.Predicates != null && k.Predicates.E() > 0)
                     {
                         l = FindPredicateMatch(b, e.ToString(), k);
-                        if (StringUtil2.XO(l))
+                        if (StringUtil2.IsNullOrEmpty(l))
                         {
                             return false;
                         }
@@ -578,7 +578,7 @@ namespace RssDataProvider
             string l;
             if (e.StartsWith("'") || e.StartsWith("\""))
             {
-                k = StringUtil.D(e, 1, e.Length - 1);
+                k = StringUtil.Substring(e, 1, e.Length - 1);
             }
             else if (e.StartsWith("@"))
             {
@@ -594,7 +594,7 @@ namespace RssDataProvider
             }
             if (g == null)
             {
-                if (!StringUtil2.XO(k))
+                if (!StringUtil2.IsNullOrEmpty(k))
                 {
                     return true;
                 }
@@ -607,7 +607,7 @@ namespace RssDataProvider
                 l = null;
                 if (g.StartsWith("'") || g.StartsWith("\""))
                 {
-                    l = StringUtil.D(g, 1, g.Length - 1);
+                    l = StringUtil.Substring(g, 1, g.Length - 1);
                 }
                 else if (g.StartsWith("@"))
                 {
@@ -622,7 +622,7 @@ namespace RssDataProvider
                     l = SelectSingleValue(b, d.EndsWith("/") ? d + g : d + "/" + g);
                 }
                 // An empty left value never matches, even when the right value is empty as well.
-                if (!StringUtil2.XO(k) && k.Equals(l))
+                if (!StringUtil2.IsNullOrEmpty(k) && k.Equals(l))
                 {
                     return true;
                 }
@@ -651,7 +651,7 @@ namespace RssDataProvider
             bool r;
             char t, v;
             StringList<XPathNode> x;
-            if (StringUtil2.XO(b))
+            if (StringUtil2.IsNullOrEmpty(b))
             {
                 x = null;
             }
@@ -701,7 +701,7 @@ namespace RssDataProvider
                                 }
                                 n.Append(v);
                             }
-                            if (StringUtil2.eK(n.ToString()))
+                            if (StringUtil2.IsWholeNumber(n.ToString()))
                             {
                                 g.Append('[').Append(n.ToString()).Append(']');
                             }
@@ -850,60 +850,60 @@ namespace RssDataProvider
             {
                 // The connection object is always copied, overwriting any value on the operation.
                 b.Jl("connectionobject", e.CC("connectionobject"));
-                if (StringUtil2.XO(b.CC("OAuthVersion")) && !StringUtil2.XO(e.CC("OAuthVersion")))
+                if (StringUtil2.IsNullOrEmpty(b.CC("OAuthVersion")) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthVersion")))
                 {
                     b.Jl("OAuthVersion", e.CC("OAuthVersion"));
                 }
-                else if (StringUtil2.XO(b.CC("OAuthVersion")))
+                else if (StringUtil2.IsNullOrEmpty(b.CC("OAuthVersion")))
                 {
                     b.Jl("OAuthVersion", "1.0");
                 }
-                if (StringUtil2.XO(b.CC("OAuthAccessToken")) && !StringUtil2.XO(e.CC("OAuthAccessToken")))
+                if (StringUtil2.IsNullOrEmpty(b.CC("OAuthAccessToken")) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthAccessToken")))
                 {
                     b.Jl("OAuthAccessToken", e.CC("OAuthAccessToken"));
                 }
-                if (StringUtil2.XO(b.CC("OAuthRefreshToken")) && !StringUtil2.XO(e.CC("OAuthRefreshToken")))
+                if (StringUtil2.IsNullOrEmpty(b.CC("OAuthRefreshToken")) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthRefreshToken")))
                 {
                     b.Jl("OAuthRefreshToken", e.CC("OAuthRefreshToken"));
                 }
-                if (StringUtil2.XO(b.CC("OAuthAccessTokenSecret")) && !StringUtil2.XO(e.CC("OAuthAccessTokenSecret")))
+                if (StringUtil2.IsNullOrEmpty(b.CC("OAuthAccessTokenSecret")) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthAccessTokenSecret")))
                 {
                     b.Jl("OAuthAccessTokenSecret", e.CC("OAuthAccessTokenSecret"));
                 }
-                if (StringUtil2.XO(b.CC("OAuthClientId")) && !StringUtil2.XO(e.CC("OAuthClientId")))
+                if (StringUtil2.IsNullOrEmpty(b.CC("OAuthClientId")) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthClientId")))
                 {
                     b.Jl("OAuthClientId", e.CC("OAuthClientId"));
                 }
-                if (StringUtil2.XO(b.CC("OAuthClientSecret")) && !StringUtil2.XO(e.CC("OAuthClientSecret")))
+                if (StringUtil2.IsNullOrEmpty(b.CC("OAuthClientSecret")) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthClientSecret")))
                 {
                     b.Jl("OAuthClientSecret", e.CC("OAuthClientSecret"));
                 }
-                if (StringUtil2.XO(b.CC("CallbackUrl")) && !StringUtil2.XO(e.CC("CallbackUrl")))
+                if (StringUtil2.IsNullOrEmpty(b.CC("CallbackUrl")) && !StringUtil2.IsNullOrEmpty(e.CC("CallbackUrl")))
                 {
                     b.Jl("CallbackUrl", e.CC("CallbackUrl"));
                 }
-                if (StringUtil2.XO(b.CC("OAuthAuthorizationUrl")) && !StringUtil2.XO(e.CC("OAuthAuthorizationUrl")))
+                if (StringUtil2.IsNullOrEmpty(b.CC("OAuthAuthorizationUrl")) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthAuthorizationUrl")))
                 {
                     b.Jl("OAuthAuthorizationUrl", e.CC("OAuthAuthorizationUrl"));
                 }
-                if (StringUtil2.XO(b.CC("OAuthAccessTokenUrl")) && !StringUtil2.XO(e.CC("OAuthAccessTokenUrl")))
+                if (StringUtil2.IsNullOrEmpty(b.CC("OAuthAccessTokenUrl")) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthAccessTokenUrl")))
                 {
                     b.Jl("OAuthAccessTokenUrl", e.CC("OAuthAccessTokenUrl"));
                 }
-                if (StringUtil2.XO(b.CC("OAuthRefreshTokenUrl")) && !StringUtil2.XO(e.CC("OAuthRefreshTokenUrl")))
+                if (StringUtil2.IsNullOrEmpty(b.CC("OAuthRefreshTokenUrl")) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthRefreshTokenUrl")))
                 {
                     b.Jl("OAuthRefreshTokenUrl", e.CC("OAuthRefreshTokenUrl"));
                 }
-                if (StringUtil2.XO(b.CC("OAuthRequestTokenUrl")) && !StringUtil2.XO(e.CC("OAuthRequestTokenUrl")))
+                if (StringUtil2.IsNullOrEmpty(b.CC("OAuthRequestTokenUrl")) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthRequestTokenUrl")))
                 {
                     b.Jl("OAuthRequestTokenUrl", e.CC("OAuthRequestTokenUrl"));
                 }
-                if (!StringUtil2.XO(e.CC("OAuthParams")))
+                if (!StringUtil2.IsNullOrEmpty(e.CC("OAuthParams")))
                 {
                     // OAuthParams is a comma-separated list of name=value pairs. A pair with no
                     // '=' or with nothing after it throws. For example, "scope=read,state=x" sets
                     // OAuthParam:scope and OAuthParam:state.
-                    g = StringUtil2.HC(e.CC("OAuthParams"), ",");
+                    g = StringUtil2.Split(e.CC("OAuthParams"), false, ",");
                     for (h = 0; h < g.Length; h++)
                     {
                         if (g[h].IndexOf("=") == -1 || g[h].IndexOf("=") == g[h].Length - 1)
@@ -913,36 +913,36 @@ namespace RssDataProvider
                         i = g[h];
                         j = i.Substring(0, g[h].IndexOf("="));
                         k = i.Substring(g[h].IndexOf("=") + 1, g[h].Length - g[h].IndexOf("=") - 1);
-                        if (StringUtil2.XO(b.CC("OAuthParam:" + j)))
+                        if (StringUtil2.IsNullOrEmpty(b.CC("OAuthParam:" + j)))
                         {
                             b.Jl("OAuthParam:" + j, k);
                         }
                     }
                 }
                 l = b.CC("GrantType");
-                if (StringUtil2.XO(l) && !StringUtil2.XO(e.CC("OAuthGrantType")))
+                if (StringUtil2.IsNullOrEmpty(l) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthGrantType")))
                 {
                     // A grant type taken from the connection is stored in upper case.
                     l = e.CC("OAuthGrantType").ToUpper();
                     b.Jl("GrantType", l);
                 }
                 // User and password are copied only for the password grant.
-                if (!StringUtil2.XO(l) && StringUtil.P(l, "PASSWORD"))
+                if (!StringUtil2.IsNullOrEmpty(l) && StringUtil.EqualsIgnoreCase(l, "PASSWORD"))
                 {
-                    if (StringUtil2.XO(b.CC("user")) && !StringUtil2.XO(e.CC("User")))
+                    if (StringUtil2.IsNullOrEmpty(b.CC("user")) && !StringUtil2.IsNullOrEmpty(e.CC("User")))
                     {
                         b.Jl("user", e.CC("User"));
                     }
-                    if (StringUtil2.XO(b.CC("password")) && !StringUtil2.XO(e.CC("Password")))
+                    if (StringUtil2.IsNullOrEmpty(b.CC("password")) && !StringUtil2.IsNullOrEmpty(e.CC("Password")))
                     {
                         b.Jl("password", e.CC("Password"));
                     }
                 }
-                if (StringUtil2.XO(b.CC("otheroptions")) && !StringUtil2.XO(e.CC("OAuthOptions")))
+                if (StringUtil2.IsNullOrEmpty(b.CC("otheroptions")) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthOptions")))
                 {
                     b.Jl("otheroptions", e.CC("OAuthOptions"));
                 }
-                StringUtil2.wC(b, e);
+                StringUtil2.FillMissing(b, e);
             }
         }
     }
@@ -965,13 +965,13 @@ namespace RssDataProvider
             // connection values.
             d.CF(a.vU());
             OAuthSettingsCopier.CopyConnectionOptions(a, d);
-            if (StringUtil2.XO(d.CC("granttype")))
+            if (StringUtil2.IsNullOrEmpty(d.CC("granttype")))
             {
                 // The code grant is the default when no grant type is given.
                 d.Jl("granttype", "CODE");
             }
             OAuthSigner.a(d);
-            if (StringUtil2.XO(d.CC("OAuthAccessTokenUrl")))
+            if (StringUtil2.IsNullOrEmpty(d.CC("OAuthAccessTokenUrl")))
             {
                 throw new CacheException("OAuthOps", "The attribute OAuthAccessTokenUrl is required by GetAccessToken.");
             }
@@ -987,7 +987,7 @@ namespace RssDataProvider
             g = e.GetParameters();
             // Explicit OAuthParam:* inputs take precedence. A context parameter is added only when
             // its key is not already present.
-            h = StringUtil2.wO(d, "OAuthParam:*");
+            h = StringUtil2.GetPrefixedValues(d, "OAuthParam:*");
             i = g.L();
             while (i.Cd())
             {
@@ -1005,14 +1005,14 @@ namespace RssDataProvider
             k = e.GetGrantType();
             // For the client grant with no user and no other options, basic authentication is used
             // to request the token.
-            if (StringUtil.P(k, "client") && StringUtil2.XO(e.GetUser()) && StringUtil2.XO(e.GetOtherOptions()))
+            if (StringUtil.EqualsIgnoreCase(k, "client") && StringUtil2.IsNullOrEmpty(e.GetUser()) && StringUtil2.IsNullOrEmpty(e.GetOtherOptions()))
             {
                 e.SetOtherOptions("useBasicAuthToGetToken");
             }
             // AuthMode defaults to Web. Only App mode with a grant other than client uses the
             // interactive flow, which needs a process that has no current HTTP request.
-            l = StringUtil2.Cm(a.vI("AuthMode"), "Web").ToUpper();
-            if (l.Equals("APP") && !StringUtil.P(k, "client"))
+            l = StringUtil2.IfEmpty(a.vI("AuthMode"), "Web").ToUpper();
+            if (l.Equals("APP") && !StringUtil.EqualsIgnoreCase(k, "client"))
             {
                 if (IsHttpContextAvailable())
                 {
@@ -1024,11 +1024,11 @@ namespace RssDataProvider
             {
                 OAuthSigner.i(e, a, true, 0);
             }
-            if (!StringUtil2.XO(e.GetToken()))
+            if (!StringUtil2.IsNullOrEmpty(e.GetToken()))
             {
                 a.AC("OAuthAccessToken", e.GetToken());
             }
-            if (!StringUtil2.XO(e.GetTokenSecret()))
+            if (!StringUtil2.IsNullOrEmpty(e.GetTokenSecret()))
             {
                 a.AC("OAuthAccessTokenSecret", e.GetTokenSecret());
             }
@@ -1038,11 +1038,11 @@ namespace RssDataProvider
                 o = (string)n.CR();
                 // expires_in and refresh_token are sent under their own output names. Every other
                 // server parameter is sent as OAuthParam:name.
-                if (StringUtil.P(o, "expires_in"))
+                if (StringUtil.EqualsIgnoreCase(o, "expires_in"))
                 {
                     a.AC("ExpiresIn", (string)e.GetParameters().T(o));
                 }
-                else if (StringUtil.P(o, "refresh_token"))
+                else if (StringUtil.EqualsIgnoreCase(o, "refresh_token"))
                 {
                     a.AC("OAuthRefreshToken", (string)e.GetParameters().T(o));
                 }

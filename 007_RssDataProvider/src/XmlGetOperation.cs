@@ -52,8 +52,8 @@ namespace RssDataProvider
 
 		public void Execute(ConfigSource p)
 		{
-			RowScanDepth = StringUtil2.Cv(p.vI("RowScanDepth"), 100);
-			int limit = StringUtil2.Cv(p.vI("PageSize"), 1000);
+			RowScanDepth = StringUtil2.ToInt(p.vI("RowScanDepth"), 100);
+			int limit = StringUtil2.ToInt(p.vI("PageSize"), 1000);
 
 			if (RowScanDepth < limit)
 			{
@@ -61,11 +61,11 @@ namespace RssDataProvider
 			}
 
 			//set up the path delimiter
-			this.PathDelimiter = StringUtil2.Cm(p.vI("pathdelimiter"), "|").Substring(0, 1);
+			this.PathDelimiter = StringUtil2.IfEmpty(p.vI("pathdelimiter"), "|").Substring(0, 1);
 
-			encodingMode = StringUtil2.Cm(p.vI("decoding"), "NONE").ToUpper();
+			encodingMode = StringUtil2.IfEmpty(p.vI("decoding"), "NONE").ToUpper();
 
-			if (StringUtil.P(encodingMode, "HTML") || StringUtil.P(encodingMode, "XML"))
+			if (StringUtil.EqualsIgnoreCase(encodingMode, "HTML") || StringUtil.EqualsIgnoreCase(encodingMode, "XML"))
 			{
 				decodeContent = false;
 			}
@@ -90,19 +90,19 @@ namespace RssDataProvider
 			global::ColumnMap query = new global::ColumnMap();
 			bool tempBool;
 
-			tempBool = StringUtil2.XO(p.vI("resultcodexpath"));
+			tempBool = StringUtil2.IsNullOrEmpty(p.vI("resultcodexpath"));
 			if (!tempBool)
 			{
 				query.Q(p.vI("resultcodexpath"), "resultcodexpath");
 			}
 
-			tempBool = StringUtil2.XO(p.vI("resultsuccesscode"));
+			tempBool = StringUtil2.IsNullOrEmpty(p.vI("resultsuccesscode"));
 			if (!tempBool)
 			{
 				query.Q(p.vI("resultsuccesscode"), "resultsuccesscode");
 			}
 
-			tempBool = StringUtil2.XO(p.vI(nPX.iw("\u3eb5\u1e86\u93de\udb99\ude52\u099f")));
+			tempBool = StringUtil2.IsNullOrEmpty(p.vI(nPX.iw("\u3eb5\u1e86\u93de\udb99\ude52\u099f")));
 			if (!tempBool)
 			{
 				query.Q(p.vI(nPX.iw("\u3eb5\u1e86\u93de\udb99\ude52\u099f")), "errormsgxpath");
@@ -116,7 +116,7 @@ namespace RssDataProvider
 				repeatelements.Add(p.Av("repeatelement", i));
 			}
 
-			bool indexparentchildren = StringUtil2.CQ(p.vI("indexparentnodes"), true);
+			bool indexparentchildren = StringUtil2.ToBoolean(p.vI("indexparentnodes"), true);
 			Handler.c(indexparentchildren);
 
 			global::ItemList<string> subrepeatelements = new global::ItemList<string>();
@@ -128,7 +128,7 @@ namespace RssDataProvider
 
 			Handler.s(subrepeatelements);
 
-			Handler.T(query, repeatelements, StringUtil2.CQ(p.vI("getallrepeatelementtags"), true));
+			Handler.T(query, repeatelements, StringUtil2.ToBoolean(p.vI("getallrepeatelementtags"), true));
 			ExecuteRequest(p);
 
 
@@ -182,7 +182,7 @@ namespace RssDataProvider
 					if (ColumnNames == null)
 					{
 						ColumnNames = new string[record.CW().b()];
-						DictionaryCursor names = StringUtil2.JX(record.CW());
+						DictionaryCursor names = StringUtil2.GetCursor(record.CW());
 
 						while (names.Cd())
 						{
@@ -232,10 +232,10 @@ namespace RssDataProvider
 
 			bool tempBool;
 
-			tempBool = StringUtil2.CQ(p.vI("sorttablecolumns"), true);
+			tempBool = StringUtil2.ToBoolean(p.vI("sorttablecolumns"), true);
 			if (tempBool)
 			{
-				ColumnNames = StringUtil2.Ad(ColumnNames);
+				ColumnNames = StringUtil2.Sorted(ColumnNames);
 			}
 
 			for (int i = 0; i < ColumnNames.Length; i++)
@@ -276,9 +276,9 @@ namespace RssDataProvider
 			}
 
 			//replace all delimiters with underscores
-			colname = StringUtil2.tH(colname, PathDelimiter, "_");
+			colname = StringUtil2.Replace(colname, PathDelimiter, "_");
 
-			col = StringUtil2.XC(colname);
+			col = StringUtil2.ToColumnName(colname);
 
 			return col;
 		}
@@ -296,7 +296,7 @@ namespace RssDataProvider
 				path = path.Substring(PathDelimiter.Length);
 			}
 
-			retPath = StringUtil2.tH(path, PathDelimiter, "/");
+			retPath = StringUtil2.Replace(path, PathDelimiter, "/");
 
 			return retPath;
 		}

@@ -56,7 +56,7 @@ namespace RssDataProvider
 			XmlReaderHandle reader;
 			bool tempBool;
 
-			tempBool = StringUtil2.XO(handle);
+			tempBool = StringUtil2.IsNullOrEmpty(handle);
 			if (!tempBool)
 			{
 				xmlObj = getObjectFor(handle);
@@ -84,7 +84,7 @@ namespace RssDataProvider
 			XmlWriterHandle writer;
 			bool tempBool;
 
-			tempBool = StringUtil2.XO(handle);
+			tempBool = StringUtil2.IsNullOrEmpty(handle);
 			if (!tempBool)
 			{
 				xmlObj = getObjectFor(handle);
@@ -113,7 +113,7 @@ namespace RssDataProvider
 			object retXml;
 			bool tempBool;
 
-			tempBool = StringUtil2.XO(uri);
+			tempBool = StringUtil2.IsNullOrEmpty(uri);
 			if (!tempBool)
 			{
 				try
@@ -125,7 +125,7 @@ namespace RssDataProvider
 				} catch (System.Exception x)
 				{
 					throw new RequestException(
-						"Opening the XML file failed. " + StringUtil2.Ag(x));
+						"Opening the XML file failed. " + StringUtil2.GetMessage(x));
 				}
 			}
 			else
@@ -140,7 +140,7 @@ namespace RssDataProvider
 
 		private static object ExecuteXmlOp(ConfigSource p, int mode, string uri)
 		{
-			bool preservewhitespace = StringUtil2.Cn(p.vI("preservewhitespace"), false);
+			bool preservewhitespace = StringUtil2.ToBoolean(p.vI("preservewhitespace"), false);
 
 			if (mode == 1) //Read
 			{
@@ -154,7 +154,7 @@ namespace RssDataProvider
 			{
 				XmlWriterHandle writer;
 				writer = new XmlWriterHandle();
-				writer.SetStream(StringUtil2.f(p, uri, true));
+				writer.SetStream(StringUtil2.OpenOutput(p, uri, true));
 				return writer;
 			}
 			else if (mode == 3) // Append
@@ -229,7 +229,7 @@ namespace RssDataProvider
 				throw new RequestException("Reader must be set");
 			}
 
-			tempBool = !StringUtil2.XO(xpath);
+			tempBool = !StringUtil2.IsNullOrEmpty(xpath);
 			if (!tempBool)
 			{
 				throw new RequestException("Invalid XPath.");

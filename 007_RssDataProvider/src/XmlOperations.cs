@@ -20,11 +20,11 @@ return info;
 }
 public void Execute(ConfigSource source)
 {
-bool recurse=StringUtil2.Cn(source.vI("recursenodes"),false);
+bool recurse=StringUtil2.ToBoolean(source.vI("recursenodes"),false);
 string xpath=source.vI("xpath");
-if(!StringUtil2.XO(xpath))xpath=xpath.Trim();
+if(!StringUtil2.IsNullOrEmpty(xpath))xpath=xpath.Trim();
 string handle=source.vI("handle");
-if(!StringUtil2.XO(handle))
+if(!StringUtil2.IsNullOrEmpty(handle))
 {
 StringList<string> paths=XPathHelper.SelectNodes(XmlHandles.GetReader(source,handle),xpath,recurse);
 for(var i=0;i<paths.E();i++)
@@ -39,7 +39,7 @@ object previous=source.CX("_xml");
 XmlReaderHandle reader=(XmlReaderHandle)(previous);
 string uri=source.vI("uri");
 string text=source.vI("text");
-if(!StringUtil2.XO(uri))
+if(!StringUtil2.IsNullOrEmpty(uri))
 {
 if(reader==null || !reader.MatchesUri(uri))
 {
@@ -47,7 +47,7 @@ handle=XmlHandles.RegisterHandle(1,uri,source.vI("schemafile"),source);
 reader=XmlHandles.GetReader(source,handle);
 }
 }
-else if(!StringUtil2.XO(text))
+else if(!StringUtil2.IsNullOrEmpty(text))
 {
 if(reader==null || !reader.MatchesUri(text))
 {
@@ -187,27 +187,27 @@ return info;
 public void Execute(ConfigSource source)
 {
 Request=source;
-if(StringUtil2.CQ(source.vI("parsedata"),true))
+if(StringUtil2.ToBoolean(source.vI("parsedata"),true))
 {
 PushResponseHeaders=source.vS("pushresponseheader")>0;
-PushRowsNext=StringUtil2.CQ(source.vI("pushrowsnext"),false);
-this.Limit=StringUtil2.Cv(source.vI("Limit"),0);
-int i=StringUtil2.Cv(source.vI("PageSize"),1000);
+PushRowsNext=StringUtil2.ToBoolean(source.vI("pushrowsnext"),false);
+this.Limit=StringUtil2.ToInt(source.vI("Limit"),0);
+int i=StringUtil2.ToInt(source.vI("PageSize"),1000);
 if(this.Limit>0 && this.Limit<i)
 i=this.Limit;
-encodingMode=StringUtil2.Cm(source.vI("decoding"),"NONE").ToUpper();
-if(StringUtil.P(encodingMode,"NONE"))
+encodingMode=StringUtil2.IfEmpty(source.vI("decoding"),"NONE").ToUpper();
+if(StringUtil.EqualsIgnoreCase(encodingMode,"NONE"))
 decodeContent=true;
 else
 decodeContent=false;
 Handler=new DataPusher(source);
 Handler.Rl(this);
 Handler.RF(i);
-Handler.b(StringUtil2.CQ(source.vI("usevectoritems"),false));
-Handler.x(StringUtil2.Cm(source.vI("pushprefix"),""));
-Handler.o(StringUtil2.CQ(source.vI("outputprefix"),false));
-Handler.Rn(StringUtil2.CQ(source.vI("pushrepeatelementorder"),false));
-Handler.Rb(StringUtil2.CQ(source.vI("pushrowifmissingsubrepeat"),true));
+Handler.b(StringUtil2.ToBoolean(source.vI("usevectoritems"),false));
+Handler.x(StringUtil2.IfEmpty(source.vI("pushprefix"),""));
+Handler.o(StringUtil2.ToBoolean(source.vI("outputprefix"),false));
+Handler.Rn(StringUtil2.ToBoolean(source.vI("pushrepeatelementorder"),false));
+Handler.Rb(StringUtil2.ToBoolean(source.vI("pushrowifmissingsubrepeat"),true));
 ColumnMap elementMap=new ColumnMap();
 if(source.vS("elementmappath")!=source.vS("elementmapname"))
 throw new CacheException("XMLGetOps","You must specify an elementmappath for each elementmapname, and vice versa.");
@@ -225,14 +225,14 @@ throw new CacheException("XMLGetOps","You must specify an aggregatepath for each
 for(i=0;i<source.vS("aggregatepath");i++)
 AggregateMap.Q(source.Av("aggregatepath",i),source.Av("aggregatename",i));
 Handler.RR(AggregateMap);
-Handler.RH(StringUtil2.Cm(source.vI("aggregateformat"),DataPusher.F));
+Handler.RH(StringUtil2.IfEmpty(source.vI("aggregateformat"),DataPusher.F));
 ColumnMap delimitedMap=new ColumnMap();
 if(source.vS("delimitedpath")!=source.vS("delimitedname"))
 throw new CacheException("XMLGetOps","You must specify a delimitedpath for each delimitedname, and vice versa.");
 for(i=0;i<source.vS("delimitedpath");i++)
 delimitedMap.Q(source.Av("delimitedpath",i),source.Av("delimitedname",i));
 Handler.RK(delimitedMap);
-Handler.RJ(StringUtil2.Cm(source.vI("fielddelimiter"),","));
+Handler.RJ(StringUtil2.IfEmpty(source.vI("fielddelimiter"),","));
 SplitAggregates=new TypeMap<string,string>();
 if(source.vS("splitaggregatepath")!=source.vS("splitaggregatename"))
 throw new CacheException("XMLGetOps","You must specify a splitaggregatepath for each splitaggregatename, and vice versa.");
@@ -241,22 +241,22 @@ for(i=0;i<source.vS("splitaggregatepath");i++)
 if(!SplitAggregates.ContainsKey(source.Av("splitaggregatepath",i)))
 SplitAggregates.b(source.Av("splitaggregatepath",i),source.Av("splitaggregatename",i));
 }
-if(!StringUtil2.XO(source.vI("resultcodexpath")))
+if(!StringUtil2.IsNullOrEmpty(source.vI("resultcodexpath")))
 elementMap.Q(source.vI("resultcodexpath"),"resultcodexpath");
-if(!StringUtil2.XO(source.vI("resultsuccesscode")))
+if(!StringUtil2.IsNullOrEmpty(source.vI("resultsuccesscode")))
 elementMap.Q(source.vI("resultsuccesscode"),"resultsuccesscode");
-if(!StringUtil2.XO(source.vI("")))
+if(!StringUtil2.IsNullOrEmpty(source.vI("")))
 elementMap.Q(source.vI(""),"errormsgxpath");
 ItemList<string> repeatElements=new ItemList<string>();
 for(i=0;i<source.vU().CB("repeatelement");i++)
 repeatElements.Add(source.Av("repeatelement",i));
-Handler.c(StringUtil2.CQ(source.vI("indexparentnodes"),true));
+Handler.c(StringUtil2.ToBoolean(source.vI("indexparentnodes"),true));
 ItemList<string> subRepeatElements=new ItemList<string>();
 for(i=0;i<source.vU().CB("subrepeatelement");i++)
 subRepeatElements.Add(source.Av("subrepeatelement",i));
 Handler.s(subRepeatElements);
 
-Handler.T(elementMap,repeatElements,StringUtil2.CQ(source.vI("getallrepeatelementtags"),true));
+Handler.T(elementMap,repeatElements,StringUtil2.ToBoolean(source.vI("getallrepeatelementtags"),true));
 ExecuteRequest(source);
 if(LastError!=null)
 throw LastError;
@@ -283,9 +283,9 @@ if(this.Limit>0 && RowCount>this.Limit)
 Cancel();
 return;
 }
-bool useVector=StringUtil2.CQ(Request.vI("usevectoritems"),false);
+bool useVector=StringUtil2.ToBoolean(Request.vI("usevectoritems"),false);
 if(PushRowsNext)
-item.Jn("rows@next",StringUtil2.Xe(RowCount));
+item.Jn("rows@next",StringUtil2.FromInt(RowCount));
 ConfigReader row=Request.vp();
 row.CU(useVector);
 row.Cd("*");
@@ -301,7 +301,7 @@ row.Jl("header:"+header,(string)base.HttpConnection.G().T(header));
 int aggregateCount=Request.vS("aggregatename");
 for(int i=0;i<aggregateCount;i++)
 {
-string name=StringUtil2.Cm(Request.Av("aggregatename",i),"").ToLower();
+string name=StringUtil2.IfEmpty(Request.Av("aggregatename",i),"").ToLower();
 bool found=false;
 int index=-1;
 if(useVector)
@@ -359,14 +359,14 @@ public void Execute(ConfigSource source)
 string uri=source.vI("uri");
 string text=source.vI("text");
 string handle=null;
-if(StringUtil2.XO(uri) && StringUtil2.XO(text))
+if(StringUtil2.IsNullOrEmpty(uri) && StringUtil2.IsNullOrEmpty(text))
 throw new CacheException("Open","URI or Text must be supplied.");
-if(!StringUtil2.XO(uri))
+if(!StringUtil2.IsNullOrEmpty(uri))
 {
 int mode=source.vI("mode").Equals("READ")?1:2;
 handle=XmlHandles.RegisterHandle(mode,source.vI("uri"),source.vI("schemafile"),source);
 }
-else if(!StringUtil2.XO(text))
+else if(!StringUtil2.IsNullOrEmpty(text))
 handle=XmlHandles.RegisterHandle(3,text,source.vI("schemafile"),source);
 source.AC("handle",handle);
 source.vt();
@@ -388,12 +388,12 @@ return info;
 public void Execute(ConfigSource source)
 {
 string handle=null;
-bool recurse=StringUtil2.Cn(source.vI("recursenodes"),false);
+bool recurse=StringUtil2.ToBoolean(source.vI("recursenodes"),false);
 object previous=source.CX("_xml");
 XmlReaderHandle reader=(XmlReaderHandle)(previous);
 string uri=source.vI("uri");
 string text=source.vI("text");
-if(!StringUtil2.XO(uri))
+if(!StringUtil2.IsNullOrEmpty(uri))
 {
 if(reader==null || !reader.MatchesUri(uri))
 {
@@ -410,7 +410,7 @@ reader=XmlHandles.GetReader(source,handle);
 }
 }
 }
-else if(!StringUtil2.XO(text))
+else if(!StringUtil2.IsNullOrEmpty(text))
 {
 if(reader==null || !reader.MatchesUri(text))
 {
@@ -462,11 +462,11 @@ XmlHandles.CloseHandle(handle);
 static XmlSegmentStreamer CreateStreamer(ConfigSource source,string uri)
 {
 string xpath=source.vI("xpath");
-if(!StringUtil2.XO(xpath) && xpath[0]=='/' && xpath.LastIndexOf('/')>1 && xpath.IndexOf('[')<0 && xpath.IndexOf('@')<0)
+if(!StringUtil2.IsNullOrEmpty(xpath) && xpath[0]=='/' && xpath.LastIndexOf('/')>1 && xpath.IndexOf('[')<0 && xpath.IndexOf('@')<0)
 {
-string[] parts=StringUtil2.tY(StringUtil.o(xpath,1),true,'/');
+string[] parts=StringUtil2.Split(StringUtil.Substring(xpath,1),true,'/');
 if(parts!=null && parts.Length>1)
-return new XmlSegmentStreamer(uri,StringUtil2.Cn(source.vI("preservewhitespace"),false),parts);
+return new XmlSegmentStreamer(uri,StringUtil2.ToBoolean(source.vI("preservewhitespace"),false),parts);
 }
 return null;
 }
@@ -802,16 +802,16 @@ public XmlDocument(string uri,bool preserveWhitespace)
 DocumentUri=uri;
 SetIgnoreComments(true);
 this.ReadSetting("ResolveXPathOnSet=False");
-this.ReadSetting("PreserveWhitespace="+StringUtil2.Xm(preserveWhitespace));
+this.ReadSetting("PreserveWhitespace="+StringUtil2.FromBool(preserveWhitespace));
 }
 public string FindChildByName(string name)
 {
-if(!StringUtil2.XO(name))
+if(!StringUtil2.IsNullOrEmpty(name))
 {
 int count=this.GetChildCount();
 for(int index=0;index<count;index++)
 {
-if(StringUtil.P(name,this.GetChildName(index)))
+if(StringUtil.EqualsIgnoreCase(name,this.GetChildName(index)))
 return GetChildNamespace(index);
 }
 }
@@ -890,7 +890,7 @@ source.vt();
 }
 catch(System.Exception ex)
 {
-throw new System.Exception(StringUtil2.Ag(ex));
+throw new System.Exception(StringUtil2.GetMessage(ex));
 }
 finally
 {

@@ -119,7 +119,7 @@ namespace RssDataProvider
 				XmlHandles.WriteNodes(myWriter, mode, names, values, namespaces);
 			} finally
 			{
-				tempBool = myWriter == null || !StringUtil2.XO(p.vI("handle"));
+				tempBool = myWriter == null || !StringUtil2.IsNullOrEmpty(p.vI("handle"));
 
 				if (!tempBool)
 				{

@@ -178,7 +178,7 @@ namespace RssDataProvider
 					if (temp.Contains("[@"))
 					{
 						 int at = temp.LastIndexOf('/');
-						 int atat = StringHelper.o(temp, at).IndexOf("[@");
+						 int atat = StringHelper.Substring(temp, at).IndexOf("[@");
 						 if (atat > 0)
 						 {
 							checkAttributes = true;
@@ -186,7 +186,7 @@ namespace RssDataProvider
 							{
 								m_AttributesToFlatten = new ClaimCollection();
 							}
-							m_AttributesToFlatten.Q(StringHelper.D(temp, 0, at + atat), "");
+							m_AttributesToFlatten.Q(StringHelper.Substring(temp, 0, at + atat), "");
 						 }
 					}
 				 }
@@ -249,7 +249,7 @@ namespace RssDataProvider
 				int colonIdx = nodeName.IndexOf(':');
 				if (colonIdx > 0)
 				{
-					rfek = StringHelper.o(nodeName, colonIdx + 1);
+					rfek = StringHelper.Substring(nodeName, colonIdx + 1);
 				}
 				else
 				{
@@ -270,7 +270,7 @@ namespace RssDataProvider
 					// node name) is marked as seen as well.
 					if (lookAheads && xml.o().Equals(m_Node) && m_Node.EndsWith("/" + XmlStreamBase.keyPeriodProtector))
 					{
-						 elementPath = StringHelper.D(m_Node, 0, m_Node.Length - 1) + m_Node_Under_Consideration;
+						 elementPath = StringHelper.Substring(m_Node, 0, m_Node.Length - 1) + m_Node_Under_Consideration;
 						 fek_ftsr.Q(elementPath, "");
 					}
 				 }
@@ -294,7 +294,7 @@ namespace RssDataProvider
 				if (lookAheads)
 				{
 					 string search_rfek = FindRepeatPath(elementPath);
-					if (!JsonText.XO(search_rfek))
+					if (!JsonText.IsNullOrEmpty(search_rfek))
 					{
 						if (xml.o().Equals(search_rfek) == false)
 						{
@@ -310,7 +310,7 @@ namespace RssDataProvider
 								}
 
 								xml.q(search_rfek + "[_repeatpath]", "_repeatpath", appendPath.ToString());
-								xml.q(search_rfek + "[_wildcardrepeatpath]", "_wildcardrepeatpath", JsonText.tH(search_rfek, "%", "*"));
+								xml.q(search_rfek + "[_wildcardrepeatpath]", "_wildcardrepeatpath", JsonText.Replace(search_rfek, "%", "*"));
 							}
 							xpath_dsn.w(0);
 							xpath_dsn.Be(search_rfek);
@@ -371,7 +371,7 @@ namespace RssDataProvider
 			 }
 			 if (nodeName.IndexOf(':') > 0)
 			 {
-				rfek = StringHelper.o(nodeName, nodeName.IndexOf(':') + 1);
+				rfek = StringHelper.Substring(nodeName, nodeName.IndexOf(':') + 1);
 			 }
 			 else
 			 {
@@ -423,7 +423,7 @@ namespace RssDataProvider
 			 }
 			 else if (lookAheads && path.EndsWith("/" + keyPeriodProtector) == true)
 			 {
-				if (fek_ftsr.ContainsKey(StringHelper.D(path, 0, path.Length - 1) + rfek) == true)
+				if (fek_ftsr.ContainsKey(StringHelper.Substring(path, 0, path.Length - 1) + rfek) == true)
 				{
 					stackOfOuterNodes.Pop();
 					this.PopPath();
@@ -538,7 +538,7 @@ namespace RssDataProvider
 		{
 			string full = xpath_dsn.ToString();
 			// The first value at m_SiteXPath is held as the namespace for paging.
-			if (!xmlns_done && !JsonText.XO(m_SiteXPath) && m_SiteXPath.Equals(full))
+			if (!xmlns_done && !JsonText.IsNullOrEmpty(m_SiteXPath) && m_SiteXPath.Equals(full))
 			{
 				m_MostRecentNS = xmlstr_path.ToString();
 			}
@@ -550,7 +550,7 @@ namespace RssDataProvider
 			{
 				 if (lookAheads && repeatLookAheads.Contains(full) && full.EndsWith("/" + XmlStreamBase.keyPeriodProtector))
 				 {
-					 full = StringHelper.D(full, 0, full.Length - 1) + keyname;
+					 full = StringHelper.Substring(full, 0, full.Length - 1) + keyname;
 				 }
 				xml.u(full, xmlstr_path.ToString());
 			}
@@ -576,7 +576,7 @@ namespace RssDataProvider
 				 	{
 						attrName = name;
 					}
-					path = JsonText.tH(path, XmlStreamBase.keyPeriodProtector, "");
+					path = JsonText.Replace(path, XmlStreamBase.keyPeriodProtector, "");
 				 }
 				xml.q(path, attrName, val);
 			}
@@ -631,10 +631,10 @@ namespace RssDataProvider
 		 /// </summary>
 		 protected internal  void RegisterPageProvider()
 		 {
-			if (!xmlns_done && !JsonText.XO(m_MostRecentNS))
+			if (!xmlns_done && !JsonText.IsNullOrEmpty(m_MostRecentNS))
 			{
 				IAliasRegistry fo = (IAliasRegistry)sink.CX("PAGEPROVIDER");
-				fo.Register(JsonText.HL(m_NameSpace, m_MostRecentNS));
+				fo.Register(JsonText.NamespaceAlias(m_NameSpace, m_MostRecentNS));
 				xmlns_done = true;
 			}
 		 }
@@ -667,7 +667,7 @@ namespace RssDataProvider
 			 {
 				 for (int i = 0;i < repeatLookAheads.T();i++)
 				 {
-					if (JsonText.wH((string)repeatLookAheads.i(i), val_to_check) && (((string)repeatLookAheads.i(i)).EndsWith(keyPeriodProtector) == false || SameDepth(val_to_check,(string)repeatLookAheads.i(i))))
+					if (JsonText.MatchesPattern((string)repeatLookAheads.i(i), val_to_check) && (((string)repeatLookAheads.i(i)).EndsWith(keyPeriodProtector) == false || SameDepth(val_to_check,(string)repeatLookAheads.i(i))))
 					{
 						xpath_wt.Q(val_to_check, repeatLookAheads.i(i));
 						 return (string)repeatLookAheads.i(i);

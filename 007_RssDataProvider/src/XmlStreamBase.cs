@@ -24,7 +24,7 @@ namespace RssDataProvider
 				}
 				else
 				{
-					throw new FtpException("JSON parsing error.", JsonText.Ag(error));
+					throw new FtpException("JSON parsing error.", JsonText.GetMessage(error));
 				}
 			}
 		}
@@ -65,7 +65,7 @@ namespace RssDataProvider
 						{
 							return path;
 						}
-						path = StringHelper.D(path, 0, path.Length - 1);
+						path = StringHelper.Substring(path, 0, path.Length - 1);
 					}
 					// On write, "[0]" is stripped, so "a[0]/b" and "a/b" normalize to the same
 					// key.
@@ -73,12 +73,12 @@ namespace RssDataProvider
 					{
 						path = path.Replace("[0]", "");
 					}
-					string[] pathParts = JsonText.HC(path, "/");
+					string[] pathParts = JsonText.Split(path, false, "/");
 
 					path = "";
 					for (int i = 0;i < pathParts.Length;i++)
 					{
-						if (!JsonText.XO(pathParts[i]))
+						if (!JsonText.IsNullOrEmpty(pathParts[i]))
 						{
 							int idx = pathParts[i].IndexOf(':');
 							string ns = pathParts[i];
@@ -89,13 +89,13 @@ namespace RssDataProvider
 							{
 								int arrayidx = pathParts[i].IndexOf('[');
 								idx = ns.IndexOf(':', 0, arrayidx);
-								path = path + "/" + StringHelper.D(ns, idx + 1, arrayidx);
-								string attr = JsonText.td(StringHelper.o(ns, arrayidx), "\\s+|&quot;", "");
+								path = path + "/" + StringHelper.Substring(ns, idx + 1, arrayidx);
+								string attr = JsonText.RegexReplace(StringHelper.Substring(ns, arrayidx), "\\s+|&quot;", "");
 								path += attr;
 							}
 							else
 							{
-								path = path + "/" + StringHelper.D(ns, idx + 1, ns.Length);
+								path = path + "/" + StringHelper.Substring(ns, idx + 1, ns.Length);
 							}
 						}
 					}

@@ -43,8 +43,8 @@ namespace RssDataProvider
 					 int firstAt = temp.IndexOf('@');
 					if (firstAt > 0)
 					{
-						 additionalAt = StringHelper.o(temp, firstAt);
-						 temp = StringHelper.D(temp, 0, firstAt);
+						 additionalAt = StringHelper.Substring(temp, firstAt);
+						 temp = StringHelper.Substring(temp, 0, firstAt);
 					}
 					if (repeatingElements == false && temp.EndsWith("]"))
 					{
@@ -59,10 +59,10 @@ namespace RssDataProvider
 						if (temp.IndexOf("[0]") < (temp.Length - 3))
 						{
 							wildcardRepeatingElements = true;
-							 string truePath = JsonText.tH(temp, "[0]", "");
+							 string truePath = JsonText.Replace(temp, "[0]", "");
 							if (temp.EndsWith("[0]"))
 							{
-								temp = StringHelper.D(temp, 0, temp.Length - 3);
+								temp = StringHelper.Substring(temp, 0, temp.Length - 3);
 							}
 							WRP.b(truePath + additionalAt, temp + additionalAt);
 						}
@@ -242,7 +242,7 @@ namespace RssDataProvider
 			if (repeatingElements)
 			{
 				// Puts the sibling index before the attribute: "p@id" becomes "p[2]@id".
-				full = StringHelper.D(path, 0, path.LastIndexOf('@')) + "[" + stackOfOuterNodes.CurrentIndex() + "]@" + name;
+				full = StringHelper.Substring(path, 0, path.LastIndexOf('@')) + "[" + stackOfOuterNodes.CurrentIndex() + "]@" + name;
 				if (jsdn.ContainsKey(full))
 				{
 					xml.q(full, (string)jsdn.T(full), val);

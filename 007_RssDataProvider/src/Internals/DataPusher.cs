@@ -140,7 +140,7 @@ namespace RssDataProvider
             {
                 ConfigReader row = new ConfigReader();
                 repeatIndex++;
-                if (repeatOrder) row.Add("repeatelementorder", StringUtil2.Xe(repeatIndex));
+                if (repeatOrder) row.Add("repeatelementorder", StringUtil2.FromInt(repeatIndex));
                 AddValues(element, row, path, path, value);
                 bool hadSub = false;
                 foreach (XmlNode child in element.ChildNodes)

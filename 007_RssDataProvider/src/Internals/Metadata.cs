@@ -617,7 +617,7 @@ namespace RssDataProvider
     {
         public static string GetErrorMessage(Exception e)
         {
-            string message = StringUtil2.Ag(e);
+            string message = StringUtil2.GetMessage(e);
             for (Exception inner = e.InnerException; inner != null; inner = inner.InnerException)
             {
                 if (!message.Contains(inner.Message)) message += " " + inner.Message;

@@ -15,11 +15,7 @@ namespace RssDataProvider
 
         // --- empty checks and defaults ---
         public static bool IsNullOrEmpty(string s) => string.IsNullOrEmpty(s);
-        public static bool XO(string s) => IsNullOrEmpty(s);
         public static string IfEmpty(string s, string defaultValue) => IsNullOrEmpty(s) ? defaultValue : s;
-        public static string Cm(string s, string defaultValue) => IfEmpty(s, defaultValue);
-        /// <summary>Never null.</summary>
-        public static string XR(string s) => s ?? "";
 
         // --- parsing ---
         /// <summary>TRUE/FALSE (also YES/NO, 1/0, ON/OFF) in any case; empty gives the default; anything else throws.</summary>
@@ -33,37 +29,33 @@ namespace RssDataProvider
             }
             throw new FormatException("Invalid boolean value: " + s);
         }
-        public static bool CQ(string s, bool defaultValue) => ToBoolean(s, defaultValue);
-        public static bool Cn(string s, bool defaultValue) => ToBoolean(s, defaultValue);
         public static bool ParseBoolean(string s, bool defaultValue) => ToBoolean(s, defaultValue);
 
         /// <summary>An integer; empty gives the default.</summary>
         public static int ToInt(string s, int defaultValue) => IsNullOrEmpty(s) ? defaultValue : int.Parse(s.Trim(), CultureInfo.InvariantCulture);
-        public static int Cv(string s, int defaultValue) => ToInt(s, defaultValue);
-        public static int Je(string s) => ToInt(s, 0);
+        /// <summary>An integer; the text must be one.</summary>
+        public static int ToInt(string s) => int.Parse(s.Trim(), CultureInfo.InvariantCulture);
 
         /// <summary>Whether the text is a number.</summary>
-        public static bool AS(string s)
+        public static bool IsNumber(string s)
         {
             double d;
             return !IsNullOrEmpty(s) && double.TryParse(s.Trim(), NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out d);
         }
         /// <summary>Whether the text is a whole number.</summary>
-        public static bool eK(string s)
+        public static bool IsWholeNumber(string s)
         {
             long l;
             return !IsNullOrEmpty(s) && long.TryParse(s.Trim(), NumberStyles.Integer, CultureInfo.InvariantCulture, out l);
         }
 
         // --- formatting ---
-        public static string Xe(int i) => i.ToString(CultureInfo.InvariantCulture);
-        public static string FromInt(int i) => Xe(i);
-        public static string Xm(bool b) => b ? "true" : "false";
+        public static string FromInt(int i) => i.ToString(CultureInfo.InvariantCulture);
+        public static string FromBool(bool b) => b ? "true" : "false";
         /// <summary>A number as text, without a trailing ".0".</summary>
-        public static string XA(double d) => d.ToString("R", CultureInfo.InvariantCulture);
+        public static string FromDouble(double d) => d.ToString("R", CultureInfo.InvariantCulture);
         /// <summary>The message of an exception (its type when it has none).</summary>
-        public static string Ag(Exception e) => IsNullOrEmpty(e.Message) ? e.GetType().Name : e.Message;
-        public static string GetMessage(Exception e) => Ag(e);
+        public static string GetMessage(Exception e) => IsNullOrEmpty(e.Message) ? e.GetType().Name : e.Message;
         public static string CheckNull(string s) => s ?? "";
         public static string[] ConvertToStringArray(string s, char separator) => s == null ? new string[0] : s.Split(separator);
 
@@ -109,17 +101,14 @@ namespace RssDataProvider
 
         // --- comparing ---
         public static bool EqualsIgnoreCase(string a, string b) => string.Equals(a, b, StringComparison.OrdinalIgnoreCase);
-        public static bool P(string a, string b) => EqualsIgnoreCase(a, b);
 
         // --- cutting and joining ---
         /// <summary>The text from start up to (not including) end.</summary>
-        public static string D(string s, int start, int end) => s.Substring(start, end - start);
-        public static string Substring(string s, int start, int end) => D(s, start, end);
+        public static string Substring(string s, int start, int end) => s.Substring(start, end - start);
         public static string Substring(string s, int start) => s.Substring(start);
-        public static string o(string s, int start) => s.Substring(start);
         /// <summary>Part of a byte array (start, count).</summary>
-        public static byte[] Y(byte[] a, int start, int count) { byte[] r = new byte[count]; Array.Copy(a, start, r, 0, count); return r; }
-        public static bool nw(string a, string b) => string.Equals(a, b);
+        public static byte[] CopyRange(byte[] a, int start, int count) { byte[] r = new byte[count]; Array.Copy(a, start, r, 0, count); return r; }
+        public static bool EqualsOrdinal(string a, string b) => string.Equals(a, b);
         /// <summary>
         /// Rows (each a ValueList) as delimited lines, each ended by CRLF: a value that holds the
         /// delimiter, a quote or a line break is quoted (every value when quoteAll), quotes doubled.
@@ -146,17 +135,15 @@ namespace RssDataProvider
             return text.ToString();
         }
         /// <summary>Whether a value matches a pattern in which '%' stands for any run, case ignored.</summary>
-        public static bool wH(string pattern, string value) => value != null && Regex.IsMatch(value, "^" + Regex.Escape(pattern ?? "").Replace("%", ".*") + "$", RegexOptions.IgnoreCase | RegexOptions.Singleline);
+        public static bool MatchesPattern(string pattern, string value) => value != null && Regex.IsMatch(value, "^" + Regex.Escape(pattern ?? "").Replace("%", ".*") + "$", RegexOptions.IgnoreCase | RegexOptions.Singleline);
         /// <summary>A namespace alias: its prefix and URI (prefix=uri).</summary>
-        public static string HL(string prefix, string uri) => prefix + "=" + uri;
-        public static string td(string s, string pattern, string replacement) => Regex.Replace(s, pattern, replacement);
-        public static string[] HH(string s, char separator) => s.Split(separator);
+        public static string NamespaceAlias(string prefix, string uri) => prefix + "=" + uri;
+        public static string RegexReplace(string s, string pattern, string replacement) => Regex.Replace(s, pattern, replacement);
+        public static string[] Split(string s, char separator) => s.Split(separator);
         /// <summary>A URL-encoded value decoded ('+' a space).</summary>
-        public static string Xn(string s) => Uri.UnescapeDataString(s.Replace('+', ' '));
-        /// <summary>A value that was URL-encoded twice, decoded once more.</summary>
-        public static string AX(string s) => Xn(s);
-        public static string Ht(byte[] bytes, string encoding) => Encoding.GetEncoding(encoding).GetString(bytes);
-        public static byte[] AF(string base64) => Convert.FromBase64String(base64);
+        public static string UrlDecode(string s) => Uri.UnescapeDataString(s.Replace('+', ' '));
+        public static string GetString(byte[] bytes, string encoding) => Encoding.GetEncoding(encoding).GetString(bytes);
+        public static byte[] FromBase64(string base64) => Convert.FromBase64String(base64);
         /// <summary>The key of hidden data is built from bytes by a helper this build does not hold: none.</summary>
         public static string Ap(byte[] keyBytes) => null;
         /// <summary>A number, or the default when none is given; a text that is no number is an error.</summary>
@@ -171,36 +158,28 @@ namespace RssDataProvider
         /// <summary>The index of a name in the names, case ignored, or -1.</summary>
         public static int LookupIgnoreCase(string[] names, string name) => names == null ? -1 : Array.FindIndex(names, n => EqualsIgnoreCase(n, name));
         // --- Java-style cutting, splitting and joining (the FTP session's) ---
-        public static string f(string s, int start, int end) => s.Substring(start, end - start);
-        public static string nf(string s, int start) => s.Substring(start);
-        public static bool UN(string s) => IsNullOrEmpty(s);
-        public static int P(string s) => int.Parse(s.Trim(), CultureInfo.InvariantCulture);
-        public static string[] nr(string s, string separator) => s.Split(new[] { separator }, StringSplitOptions.None);
+        public static string[] Split(string s, string separator) => s.Split(new[] { separator }, StringSplitOptions.None);
         /// <summary>Splits at a separator, the parts trimmed or not.</summary>
-        public static string[] w(string s, string separator, bool trim) => Y(s, separator, trim, false);
+        public static string[] Split(string s, string separator, bool trim) => Split(s, separator, trim, false);
         /// <summary>Splits at a separator, the parts trimmed or not, empty parts kept or not.</summary>
-        public static string[] Y(string s, string separator, bool trim, bool keepEmpty)
+        public static string[] Split(string s, string separator, bool trim, bool keepEmpty)
         {
-            string[] parts = nr(s, separator);
+            string[] parts = Split(s, separator);
             if (trim) parts = Array.ConvertAll(parts, p => p.Trim());
             return keepEmpty ? parts : Array.FindAll(parts, p => p.Length > 0);
         }
-        public static string nL(string[] parts, string separator) => string.Join(separator, parts);
-        public static string z(string separator, string[] parts) => string.Join(separator, parts);
-        public static string M(string separator, string[] parts, int start, int count) => string.Join(separator, parts, start, count);
-        public static bool nm(string[] values, string value) => Array.IndexOf(values, value) >= 0;
+        public static string Join(string[] parts, string separator) => string.Join(separator, parts);
+        public static string Join(string separator, string[] parts) => string.Join(separator, parts);
+        public static string Join(string separator, string[] parts, int start, int count) => string.Join(separator, parts, start, count);
+        public static bool Contains(string[] values, string value) => Array.IndexOf(values, value) >= 0;
         /// <summary>Trimmed text; with notNull, never null.</summary>
-        public static string HO(string s, bool notNull) => s == null ? (notNull ? "" : null) : s.Trim();
-        /// <summary>Never null.</summary>
-        public static string XF(string s) => s ?? "";
-        public static bool CG(string a, string b) => EqualsIgnoreCase(a, b);
+        public static string Trim(string s, bool notNull) => s == null ? (notNull ? "" : null) : s.Trim();
         /// <summary>Whether the text starts with the prefix (a type name with its size, varchar(255)).</summary>
-        public static bool M(string s, string prefix, bool ignoreCase) => s != null && s.StartsWith(prefix, ignoreCase ? StringComparison.OrdinalIgnoreCase : StringComparison.Ordinal);
+        public static bool StartsWith(string s, string prefix, bool ignoreCase) => s != null && s.StartsWith(prefix, ignoreCase ? StringComparison.OrdinalIgnoreCase : StringComparison.Ordinal);
         /// <summary>Text formatted with its values ({0}, {1} ...).</summary>
-        public static string HI(string format, params object[] values) => string.Format(System.Globalization.CultureInfo.InvariantCulture, format, values);
+        public static string Format(string format, params object[] values) => string.Format(System.Globalization.CultureInfo.InvariantCulture, format, values);
         public static bool b(string a, string b, bool ignoreCase) => ignoreCase ? EqualsIgnoreCase(a, b) : string.Equals(a, b);
-        public static string[] tO(string s, bool removeEmpty, string separator) => Split(s, removeEmpty, separator);
-        public static string tH(string s, string oldValue, string newValue) => s.Replace(oldValue, newValue);
+        public static string Replace(string s, string oldValue, string newValue) => s.Replace(oldValue, newValue);
 
         /// <summary>Splits on a separator, dropping empty parts when asked.</summary>
         public static string[] Split(string s, bool removeEmpty, string separator)
@@ -208,14 +187,13 @@ namespace RssDataProvider
             if (s == null) return new string[0];
             return s.Split(new[] { separator }, removeEmpty ? StringSplitOptions.RemoveEmptyEntries : StringSplitOptions.None);
         }
-        public static string[] tY(string s, bool removeEmpty, char separator) => Split(s, removeEmpty, separator.ToString());
-        public static string[] HC(string s, string separator) => Split(s, false, separator);
+        public static string[] Split(string s, bool removeEmpty, char separator) => Split(s, removeEmpty, separator.ToString());
 
         /// <summary>First letter upper case, the rest as it is.</summary>
         public static string Capitalize(string s) => IsNullOrEmpty(s) ? s : char.ToUpperInvariant(s[0]) + s.Substring(1);
 
         /// <summary>A sorted copy of the names.</summary>
-        public static string[] Ad(string[] names)
+        public static string[] Sorted(string[] names)
         {
             string[] copy = (string[])names.Clone();
             Array.Sort(copy, StringComparer.Ordinal);
@@ -233,14 +211,14 @@ namespace RssDataProvider
         }
 
         /// <summary>A column name from an element path: namespace and path separators become '_', '@' goes.</summary>
-        public static string XC(string s)
+        public static string ToColumnName(string s)
         {
             if (s == null) return null;
             return Regex.Replace(s.Replace("@", ""), @"[^\p{L}\p{Nd}_]+", "_").Trim('_');
         }
 
         // --- maps ---
-        public static DictionaryCursor JX(global::ColumnMap map) => map.GetCursor();
+        public static DictionaryCursor GetCursor(global::ColumnMap map) => map.GetCursor();
 
         /// <summary>The values whose names start with the prefix before '*', keyed by the rest of the name.</summary>
         public static global::ColumnMap GetPrefixedValues(ConfigReader settings, string pattern)
@@ -257,17 +235,16 @@ namespace RssDataProvider
             return map;
         }
         /// <summary>Fills the values a row lacks from another row (the connection's).</summary>
-        public static void wC(ConfigReader target, ConfigReader source)
+        public static void FillMissing(ConfigReader target, ConfigReader source)
         {
             foreach (string name in source.GetNames())
             {
                 if (IsNullOrEmpty(target.Get(name))) target.Jl(name, source.Get(name));
             }
         }
-        public static global::ColumnMap wO(ConfigReader settings, string pattern) => GetPrefixedValues(settings, pattern);
 
         // --- bytes and encodings ---
-        public static string v(byte[] bytes, int offset, int count, string encoding) => Encoding.GetEncoding(encoding).GetString(bytes, offset, count);
+        public static string GetString(byte[] bytes, int offset, int count, string encoding) => Encoding.GetEncoding(encoding).GetString(bytes, offset, count);
         public static string DecodeBase64(string s) => Encoding.UTF8.GetString(Convert.FromBase64String(s));
         public static string DecodeHtml(string s) => System.Net.WebUtility.HtmlDecode(s);
         public static string DecodeXml(string s) => s.Replace("&lt;", "<").Replace("&gt;", ">").Replace("&quot;", "\"").Replace("&apos;", "'").Replace("&amp;", "&");
@@ -309,7 +286,7 @@ namespace RssDataProvider
         }
         public static StreamOpener GetStreamOpener(ConfigSource p) => new LocalStreamOpener();
         /// <summary>Opens a local file for writing (appending when asked).</summary>
-        public static OutputStream f(ConfigSource p, string path, bool append) => new OutputStream(new System.IO.FileStream(NormalizePath(path), append ? FileMode.Append : FileMode.Create, FileAccess.Write));
+        public static OutputStream OpenOutput(ConfigSource p, string path, bool append) => new OutputStream(new System.IO.FileStream(NormalizePath(path), append ? FileMode.Append : FileMode.Create, FileAccess.Write));
         public static byte[] ReadAllBytes(ConfigSource p, string path) => File.ReadAllBytes(path);
     }
 

@@ -196,7 +196,7 @@ namespace RssDataProvider
             if (StringUtil2.EqualsIgnoreCase(name, "PreserveWhitespace"))
             {
                 if (value != null) preserveWhitespace = StringUtil2.ToBoolean(value, false);
-                return StringUtil2.Xm(preserveWhitespace);
+                return StringUtil2.FromBool(preserveWhitespace);
             }
             return "";
         }
