@@ -32,7 +32,7 @@ internal class AccountEntityCommand: TwitterConnectorBase, ICommand, IResumable
         {
         this.QueryEntities(Connection.Wu());
       } catch(Exception ex) {
-      throw new ApiException(StringHelper.KL(ex));}
+      throw new ApiException(StringHelper.GetMessage(ex));}
 
       }
     private void QueryEntities(ExecutionContext2 input)
@@ -42,7 +42,7 @@ internal class AccountEntityCommand: TwitterConnectorBase, ICommand, IResumable
       string entityType = Connection.WQ("EntityType");
       // The "accounts" type is the account list itself. Every other type is a sub-path of a
       // resolved account id.
-      if(!StringHelper.PB(entityType,"accounts"))
+      if(!StringHelper.EqualsIgnoreCase(entityType,"accounts"))
         {
         accountId = GetAccountId(Connection);
         url = url + accountId + "/" + entityType;
@@ -51,7 +51,7 @@ internal class AccountEntityCommand: TwitterConnectorBase, ICommand, IResumable
       // Calls ToLower on the value directly, so an unset includedeleted input has to come back as
       // a string and not null.
       parameters.E("with_deleted",Connection.WQ("includedeleted").ToLower());
-      if(!StringHelper.Ry(Connection.WQ("nextpagetoken")))
+      if(!StringHelper.IsNullOrEmpty(Connection.WQ("nextpagetoken")))
         {
         parameters.E("cursor",Connection.WQ("nextpagetoken"));
         }

@@ -12,7 +12,7 @@ namespace Twitter.Connector
 			try {
 				this.LoadSettings(Connection.Wu());
 			} catch(Exception ex) {
-				throw new ApiException(StringHelper.KL(ex));
+				throw new ApiException(StringHelper.GetMessage(ex));
 			}
 		}
 		
@@ -58,7 +58,7 @@ namespace Twitter.Connector
 			try {
 				LoadAccounts(Connection.Wu());
 			} catch(Exception ex) {
-				throw new ApiException(StringHelper.KL(ex));
+				throw new ApiException(StringHelper.GetMessage(ex));
 			}
 		}
 		private void LoadAccounts(ExecutionContext2 executionContext) {
@@ -91,7 +91,7 @@ namespace Twitter.Connector
 			try {
 				this.LoadAudiences(Connection.Wu());
 			} catch(Exception ex) {
-				throw new ApiException(StringHelper.KL(ex));
+				throw new ApiException(StringHelper.GetMessage(ex));
 			}
 		}
 

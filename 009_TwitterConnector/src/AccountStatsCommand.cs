@@ -51,7 +51,7 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
         {
         QueryStats(Connection.Wu());
       } catch(Exception ex) {
-      throw new ApiException(StringHelper.KL(ex));}
+      throw new ApiException(StringHelper.GetMessage(ex));}
 
       }
     /// <summary>
@@ -64,16 +64,16 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
       // A list with no accounts leaves no id to fall back on, so the command stops here.
       if (accounts.Length == 0)
       	throw ErrorMessages.CreateException("500","You must specify the AccountID connection property.", new object[0]);
-      if (StringHelper.Ry(accountId))
+      if (StringHelper.IsNullOrEmpty(accountId))
         accountId = accounts[0].LL("id");
       // HOUR granularity never needs a timezone, so an empty string is returned for it. With
       // several accounts and no id match, the result is also empty.
-      if (!StringHelper.PB(granularity,"HOUR"))
+      if (!StringHelper.EqualsIgnoreCase(granularity,"HOUR"))
         if (accounts.Length == 1)
           return accounts[0].LL("timezone");
         else
           for (int i = 0; i < accounts.Length; i++) 
-            if (!StringHelper.Ry(accounts[i].LL("id")) && accounts[i].LL("id").Equals(accountId)) 
+            if (!StringHelper.IsNullOrEmpty(accounts[i].LL("id")) && accounts[i].LL("id").Equals(accountId)) 
               return accounts[i].LL("timezone");
       return "";
     }
@@ -89,36 +89,36 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
       string entity = "";
       // The account lookup is needed when accountId is blank, so that the default account gets
       // filled in, or when a timezone is needed to align DAY or TOTAL windows.
-      if(StringHelper.Ry(accountId) || !StringHelper.PB(granularity,"HOUR"))
+      if(StringHelper.IsNullOrEmpty(accountId) || !StringHelper.EqualsIgnoreCase(granularity,"HOUR"))
         {
         timezone = this.GetAccountTimezone();
         }
       url = "https://ads-api.twitter.com/6/stats/accounts/" + accountId;
-      metrics = StringHelper.et(Connection.WQ("metrics"),",");
+      metrics = StringHelper.Split(Connection.WQ("metrics"),",");
       entityIds = Connection.WQ("entityId");
       entity = Connection.WQ("entity");
       // When both entity fields are empty, the statistics are for the account itself. Giving only
       // one of them is rejected.
-      if(StringHelper.Ry(entityIds) && StringHelper.Ry(entity))
+      if(StringHelper.IsNullOrEmpty(entityIds) && StringHelper.IsNullOrEmpty(entity))
         {
         entityIds = accountId;
         entity = "ACCOUNT";
         }
-      else if(StringHelper.Ry(entityIds) || StringHelper.Ry(entity))
+      else if(StringHelper.IsNullOrEmpty(entityIds) || StringHelper.IsNullOrEmpty(entity))
         {
         throw ErrorMessages.CreateException("500","You must specify the Entity and EntityId fields.", new object[0]);
         }
       TextBuilder overflow = new TextBuilder();
       // A paging token of the form "ids|..." replaces the requested ids with the overflow left by
       // the previous page.
-      if(!StringHelper.Ry(Connection.WQ("rows@next")))
+      if(!StringHelper.IsNullOrEmpty(Connection.WQ("rows@next")))
         {
-        entityIds = StringHelper.et(Connection.WQ("rows@next"),"|")[0];
+        entityIds = StringHelper.Split(Connection.WQ("rows@next"),"|")[0];
         }
       // A list such as ('a','b') is split on commas and each quote pair is stripped. The first 19
       // ids go into this request and the rest carry over as the next page.
       if (entityIds.StartsWith("(")) {
-      string[] ids = StringHelper.et(StringHelper2.N(entityIds, 1, entityIds.Length - 1), ",");
+      string[] ids = StringHelper.Split(StringHelper2.N(entityIds, 1, entityIds.Length - 1), ",");
       TextBuilder current = new TextBuilder();
       for (int i = 0; i < ids.Length; i++) { 
         string id = ids[i].Substring(1, ids[i].Length - 2);
@@ -155,7 +155,7 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
         string[] names = row.WZ();
         for(int n = 0; n < names.Length; n++)
           {
-          if(!StringHelper.PB(names[n],"json:repeatelementorder"))
+          if(!StringHelper.EqualsIgnoreCase(names[n],"json:repeatelementorder"))
             {
             Connection.yL(names[n],row.LL(names[n]));
             }
@@ -179,19 +179,19 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
       DateTimeValue startTime;
       DateTimeValue endTime;
       DateTimeValue result;
-      if(StringHelper.Ry(start) && StringHelper.Ry(end))
+      if(StringHelper.IsNullOrEmpty(start) && StringHelper.IsNullOrEmpty(end))
         {
         endTime = DateTimeValue.U();
         startTime = DateTimeValue.U();
         startTime.Y( -7);
         }
-      else if(!StringHelper.Ry(start) && StringHelper.Ry(end))
+      else if(!StringHelper.IsNullOrEmpty(start) && StringHelper.IsNullOrEmpty(end))
         {
         startTime = DateTimeValue.N(start,false,true);
         endTime = DateTimeValue.N(start,false,true);
         endTime.Y(7);
         }
-      else if(StringHelper.Ry(start) && !StringHelper.Ry(end))
+      else if(StringHelper.IsNullOrEmpty(start) && !StringHelper.IsNullOrEmpty(end))
         {
         endTime = DateTimeValue.N(end,false,true);
         startTime = DateTimeValue.N(end,false,true);
@@ -207,7 +207,7 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
       	throw ErrorMessages.CreateException("500", "Time window must not exceed 7 days. Please correct the values of StartTime and EndTime fields.", new object[0]);
       // When a timezone is known, the bounds are shifted into it and then truncated, so they line
       // up with that account's day boundaries.
-      if(!StringHelper.Ry(timezone))
+      if(!StringHelper.IsNullOrEmpty(timezone))
         {
         startTime = DateTimeValue.Y(startTime,timezone);
         endTime = DateTimeValue.Y(endTime,timezone);
@@ -231,27 +231,27 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
       string groups;
       if(startTime.AH(cutoff) > 0) 
       	lifetimeValue = true;
-      if(StringHelper.PB(entity,"ACCOUNT"))
+      if(StringHelper.EqualsIgnoreCase(entity,"ACCOUNT"))
         {
         return groups = "ENGAGEMENT";
         }
-      else if(StringHelper.PB(entity,"FUNDING_INSTRUMENT"))
+      else if(StringHelper.EqualsIgnoreCase(entity,"FUNDING_INSTRUMENT"))
         {
         return groups = "ENGAGEMENT,BILLING";
         }
-      else if(StringHelper.PB(entity,"CAMPAIGN"))
+      else if(StringHelper.EqualsIgnoreCase(entity,"CAMPAIGN"))
         {
         return groups = "ENGAGEMENT,BILLING,VIDEO,MEDIA,WEB_CONVERSION,MOBILE_CONVERSION" + (lifetimeValue ? ",LIFE_TIME_VALUE_MOBILE_CONVERSION" : "");
         }
-      else if(StringHelper.PB(entity,"LINE_ITEM"))
+      else if(StringHelper.EqualsIgnoreCase(entity,"LINE_ITEM"))
         {
         return groups = "ENGAGEMENT,BILLING,VIDEO,MEDIA,WEB_CONVERSION,MOBILE_CONVERSION" + (lifetimeValue ? ",LIFE_TIME_VALUE_MOBILE_CONVERSION" : "");
         }
-      else if(StringHelper.PB(entity,"PROMOTED_TWEET"))
+      else if(StringHelper.EqualsIgnoreCase(entity,"PROMOTED_TWEET"))
         {
         return groups = "ENGAGEMENT,BILLING,VIDEO,MEDIA,WEB_CONVERSION,MOBILE_CONVERSION" + (lifetimeValue ? ",LIFE_TIME_VALUE_MOBILE_CONVERSION" : "");
         }
-      else if(StringHelper.PB(entity,"ORGANIC_TWEET"))
+      else if(StringHelper.EqualsIgnoreCase(entity,"ORGANIC_TWEET"))
         {
         return groups = "ENGAGEMENT,VIDEO";
         }
@@ -266,7 +266,7 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
       {
       string start = context.Wn().LL("start_time");
       string end = context.Wn().LL("end_time");
-      if(!StringHelper.PB(granularity,"TOTAL"))
+      if(!StringHelper.EqualsIgnoreCase(granularity,"TOTAL"))
         {
         ExecutionContext2 current = context.Wn();
         ItemBag values = new ItemBag();
@@ -275,9 +275,9 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
           {
           string name = names[i];
           string raw = current.LL(name);
-          if(!StringHelper.Ry(raw))
+          if(!StringHelper.IsNullOrEmpty(raw))
             {
-            string[] parts = StringHelper.et(current.LL(name),",");
+            string[] parts = StringHelper.Split(current.LL(name),",");
             values.E(name,parts);
             current.LH(name);
             // rowCount is set from the first non-empty metric on the first record and then kept
@@ -305,7 +305,7 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
           // through start+3d; otherwise the step is one hour.
           DateTimeValue rowStart = DateTimeValue.B(start);
           DateTimeValue rowEnd = DateTimeValue.B(start);
-          if(StringHelper.PB(granularity,"DAY"))
+          if(StringHelper.EqualsIgnoreCase(granularity,"DAY"))
             {
             rowStart.Y(index);
             rowEnd.Y(index + 1);
@@ -340,7 +340,7 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
     private void StoreRow()
       {
       ExecutionContext2 row = Connection.WA();
-      StringHelper.gI(Connection.Wn(),row,false);
+      StringHelper.CopyValues(Connection.Wn(),row,false);
       rows.Add(row);
       }
 

@@ -27,11 +27,11 @@ namespace Twitter.Connector
 			if (!bms)
 				InitializeService(pResult);
 
-            if (pRow != null && !StringHelper.Ry(pRow.h("odata:kind")) && !StringHelper.Ry(pRow.h("odata:name")) && pRow.h("odata:kind").ToLower().Equals("entityset"))
+            if (pRow != null && !StringHelper.IsNullOrEmpty(pRow.h("odata:kind")) && !StringHelper.IsNullOrEmpty(pRow.h("odata:name")) && pRow.h("odata:kind").ToLower().Equals("entityset"))
             {
 				this.WriteCollectionEntry(pRow.h("odata:name"));
             }
-            else if (pRow != null && !StringHelper.Ry(pRow.h("odata:kind")) && !StringHelper.Ry(pRow.h("odata:name")) 
+            else if (pRow != null && !StringHelper.IsNullOrEmpty(pRow.h("odata:kind")) && !StringHelper.IsNullOrEmpty(pRow.h("odata:name")) 
 				&& pRow.h("odata:kind").ToLower().Equals("singleton") && this.ODataVersion >= Version4)
             {
 				this.WriteWorkspaceItem("metadata:singleton", pRow.h("odata:name"));
@@ -102,7 +102,7 @@ namespace Twitter.Connector
                 }
 
 				string db = RequestDatabase.o(SessionFactory.M());
-				if (!StringHelper.Ry(db))
+				if (!StringHelper.IsNullOrEmpty(db))
 				{
 					this.BaseUri = this.BaseUri + "@" + db + "/";
 				}

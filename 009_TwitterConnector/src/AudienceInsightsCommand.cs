@@ -36,7 +36,7 @@ internal class AudienceInsightsCommand: TwitterConnectorBase, ICommand, IResumab
         {
         QueryInsights(Connection.Wu());
       } catch(Exception ex) {
-      throw new ApiException(StringHelper.KL(ex));}
+      throw new ApiException(StringHelper.GetMessage(ex));}
 
       }
     private void QueryInsights(ExecutionContext2 input)
@@ -53,9 +53,9 @@ internal class AudienceInsightsCommand: TwitterConnectorBase, ICommand, IResumab
       parameters.E("audience_type",audienceType);
       // The ORGANIC audience type requires both a value and an interaction type. Other types send
       // only audience_type.
-      if(StringHelper.PB(audienceType,"ORGANIC"))
+      if(StringHelper.EqualsIgnoreCase(audienceType,"ORGANIC"))
         {
-        if(!StringHelper.Ry(audienceValue) && !StringHelper.Ry(interactionType))
+        if(!StringHelper.IsNullOrEmpty(audienceValue) && !StringHelper.IsNullOrEmpty(interactionType))
           {
           parameters.E("audience_value",audienceValue);
           parameters.E("interaction_type",interactionType);
@@ -85,7 +85,7 @@ internal class AudienceInsightsCommand: TwitterConnectorBase, ICommand, IResumab
     public void SetNextPage(IOperationContext context)
       {
       ExecutionContext2 row = context.WA();
-      StringHelper.gI(context.Wn(),row,true);
+      StringHelper.CopyValues(context.Wn(),row,true);
       context.WZ("*");
       string category = row.LL("repeatelementname");
       string typeName = row.LL("results_name");
@@ -94,7 +94,7 @@ internal class AudienceInsightsCommand: TwitterConnectorBase, ICommand, IResumab
       // The first result has no index suffix and later ones use results_1_, results_2_, and so on.
       // The loop stops at the first entry that is missing a name or a percentage. TypeValue is
       // taken only from the first entry.
-      for(int index = 1; !StringHelper.Ry(typeName) && !StringHelper.Ry(percentage); index++)
+      for(int index = 1; !StringHelper.IsNullOrEmpty(typeName) && !StringHelper.IsNullOrEmpty(percentage); index++)
         {
         for(int i = 0; i < queryPairs.w(); i++)
           context.yL(queryPairs.DH(i)[0],queryPairs.DH(i)[1]);

@@ -43,7 +43,7 @@ namespace Twitter.Connector
                 BackupState = OriginalState;
             } catch (System.Exception e2) {
                 if (Logger != null) {
-                    Logger.Log(2, "", "Unable to drop the backup table of '{0}'. Error: {1}", sqlTable.GetFullName(), StringHelper.KL(e2));
+                    Logger.Log(2, "", "Unable to drop the backup table of '{0}'. Error: {1}", sqlTable.GetFullName(), StringHelper.GetMessage(e2));
                 }
             }
         }

@@ -172,7 +172,7 @@ namespace Twitter.Connector
 
         internal static string NameOf(ColumnInfo column)
         {
-            return StringHelper.Ry(column.GetColumnAlias()) ? column.GetColumnName() : column.GetColumnAlias();
+            return StringHelper.IsNullOrEmpty(column.GetColumnAlias()) ? column.GetColumnName() : column.GetColumnAlias();
         }
 
         private static SqlColumnDefinition Definition(ColumnInfo column)

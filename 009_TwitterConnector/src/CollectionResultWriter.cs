@@ -24,7 +24,7 @@ namespace Twitter.Connector
                     OperationArgument MT = (OperationArgument)bmw.bqx.h(o);
                     string param = MT.f;
                     string paramValue = MT.K;
-                    if (StringHelper.Ry(paramValue))
+                    if (StringHelper.IsNullOrEmpty(paramValue))
                     {
                         paramValue = MT.f;
                     }

@@ -59,7 +59,7 @@ namespace Twitter.Connector
             foreach (ColumnInfo c in columns)
             {
                 string value = field == "SchemaName" ? c.GetSchemaName() : field == "TableName" ? c.GetTableName() : field == "CatalogName" ? c.GetCatalogName() : c.GetColumnName();
-                if (matchType == 5 ? LikePattern.Matches(value, pattern) : StringHelper.PB(value, pattern))
+                if (matchType == 5 ? LikePattern.Matches(value, pattern) : StringHelper.EqualsIgnoreCase(value, pattern))
                     kept.Add(c);
             }
             columns = kept.ToArray();
@@ -118,7 +118,7 @@ namespace Twitter.Connector
             foreach (string[] s in RequestSettings)
             {
                 string value = connection.GetConnectionProperty(s[0]);
-                if (!StringHelper.Ry(value) && StringHelper.Ry(request.LL(s[1])))
+                if (!StringHelper.IsNullOrEmpty(value) && StringHelper.IsNullOrEmpty(request.LL(s[1])))
                     request.eP(s[1], value);
             }
         }
@@ -168,7 +168,7 @@ namespace Twitter.Connector
             if (criteria != null)
             {
                 SqlGeneralColumn left = criteria.GetLeft() as SqlGeneralColumn;
-                if (left != null && StringHelper.PB(left.GetColumnName(), column) && (!likeOnly || criteria.GetOperator() == ComparisonType.LIKE))
+                if (left != null && StringHelper.EqualsIgnoreCase(left.GetColumnName(), column) && (!likeOnly || criteria.GetOperator() == ComparisonType.LIKE))
                     values.Add(criteria.GetRight());
                 return;
             }
@@ -222,10 +222,10 @@ namespace Twitter.Connector
                 a.TryGetValue("xs:type", out type);
                 int dataType = DataType(type);
                 string value;
-                int size = a.TryGetValue("columnsize", out value) ? StringHelper.Pm(value, 2000) : 2000;
-                bool key = a.TryGetValue("key", out value) && StringHelper.PL(value, false);
-                bool readOnly = a.TryGetValue("readonly", out value) && StringHelper.PL(value, false);
-                bool required = a.TryGetValue("required", out value) && StringHelper.PL(value, false);
+                int size = a.TryGetValue("columnsize", out value) ? StringHelper.ToInt(value, 2000) : 2000;
+                bool key = a.TryGetValue("key", out value) && StringHelper.ParseBoolean(value, false);
+                bool readOnly = a.TryGetValue("readonly", out value) && StringHelper.ParseBoolean(value, false);
+                bool required = a.TryGetValue("required", out value) && StringHelper.ParseBoolean(value, false);
                 extra.Add("Required", required ? "true" : "false");
                 string description = a.TryGetValue("desc", out value) ? value : "";
                 string reference = a.TryGetValue("references", out value) ? value : "";

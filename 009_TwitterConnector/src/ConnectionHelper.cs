@@ -9,32 +9,32 @@ namespace Twitter.Connector
 		{
 			IDataConnection connection = (IDataConnection)operationContext.LR("connection");
 			ColumnResolver.B(executionContext, connection);
-			bool flag = !StringHelper.Ry(connection.GetConnectionProperty("MaxRateLimitDelay"));
+			bool flag = !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("MaxRateLimitDelay"));
 			if (flag)
 			{
 				executionContext.eP("maxratelimitdelay", connection.GetConnectionProperty("MaxRateLimitDelay"));
 			}
-			flag = !StringHelper.Ry(connection.GetConnectionProperty("RecordToFile"));
+			flag = !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("RecordToFile"));
 			if (flag)
 			{
 				executionContext.eP("recordtofile", connection.GetConnectionProperty("RecordToFile"));
 			}
-			flag = !StringHelper.Ry(connection.GetConnectionProperty("OAuthLaunchBrowserCmd"));
+			flag = !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("OAuthLaunchBrowserCmd"));
 			if (flag)
 			{
 				executionContext.eP("launch_browser_cmd", connection.GetConnectionProperty("OAuthLaunchBrowserCmd"));
 			}
-			flag = !StringHelper.Ry(connection.GetConnectionProperty("CallbackUrl"));
+			flag = !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("CallbackUrl"));
 			if (flag)
 			{
 				executionContext.eP("callbackurl", connection.GetConnectionProperty("CallbackUrl"));
 			}
-			flag = !StringHelper.Ry(connection.GetConnectionProperty("streampagesize"));
+			flag = !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("streampagesize"));
 			if (flag)
 			{
 				executionContext.eP("streampagesize", connection.GetConnectionProperty("streampagesize"));
 			}
-			flag = !StringHelper.Ry(connection.GetConnectionProperty("streamtimeout"));
+			flag = !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("streamtimeout"));
 			if (flag)
 			{
 				executionContext.eP("streamtimeout", connection.GetConnectionProperty("streamtimeout"));
@@ -64,20 +64,20 @@ namespace Twitter.Connector
 			// exception type.
 			try
 			{
-				defaultClientId = StringHelper.KM(AesHelper.Decrypt(StringHelper.KM(key), encryptedClientId));
-				defaultClientSecret = StringHelper.KM(AesHelper.Decrypt(StringHelper.KM(key), encryptedClientSecret));
+				defaultClientId = StringHelper.FromUtf8(AesHelper.Decrypt(StringHelper.FromUtf8(key), encryptedClientId));
+				defaultClientSecret = StringHelper.FromUtf8(AesHelper.Decrypt(StringHelper.FromUtf8(key), encryptedClientSecret));
 			}
 			catch (Exception ex)
 			{
-				throw new ConnectorException("", StringHelper.KL(ex));
+				throw new ConnectorException("", StringHelper.GetMessage(ex));
 			}
 			// Explicit tokens on the connection take priority over persisted ones. Without a
 			// client id and secret of its own, they are paired with the built-in client, and
 			// IsEvdeFenOAuth is set.
-			flag = !StringHelper.Ry(connection.GetConnectionProperty("oauthaccesstoken")) && !StringHelper.Ry(connection.GetConnectionProperty("oauthaccesstokensecret"));
+			flag = !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("oauthaccesstoken")) && !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("oauthaccesstokensecret"));
 			if (flag)
 			{
-				flag = !StringHelper.Ry(connection.GetConnectionProperty("oauthclientid")) && !StringHelper.Ry(connection.GetConnectionProperty("oauthclientsecret"));
+				flag = !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("oauthclientid")) && !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("oauthclientsecret"));
 				if (flag)
 				{
 					accessToken = connection.GetConnectionProperty("oauthaccesstoken");
@@ -96,10 +96,10 @@ namespace Twitter.Connector
 			{
 				// Persisted tokens are considered only when a persisted client id exists, because
 				// that id decides whether the tokens belong to the current client.
-				flag = !StringHelper.Ry(connection.GetConnectionProperty("_persist_oauthaccesstoken")) && !StringHelper.Ry(connection.GetConnectionProperty("_persist_oauthaccesstokensecret")) && !StringHelper.Ry(connection.GetConnectionProperty("_persist_oauthclientid"));
+				flag = !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("_persist_oauthaccesstoken")) && !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("_persist_oauthaccesstokensecret")) && !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("_persist_oauthclientid"));
 				if (flag)
 				{
-					flag = !StringHelper.Ry(connection.GetConnectionProperty("oauthclientid")) && !StringHelper.Ry(connection.GetConnectionProperty("oauthclientsecret"));
+					flag = !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("oauthclientid")) && !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("oauthclientsecret"));
 					if (flag)
 					{
 						clientId = connection.GetConnectionProperty("oauthclientid");
@@ -115,7 +115,7 @@ namespace Twitter.Connector
 						}
 						else
 						{
-							flag = !StringHelper.Ry(connection.GetConnectionProperty("user")) && !StringHelper.Ry(connection.GetConnectionProperty("password"));
+							flag = !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("user")) && !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("password"));
 							if (flag)
 							{
 								requiresAuthorization = true;
@@ -146,12 +146,12 @@ namespace Twitter.Connector
 				}
 				else
 				{
-					flag = !StringHelper.Ry(connection.GetConnectionProperty("oauthclientid")) && !StringHelper.Ry(connection.GetConnectionProperty("oauthclientsecret"));
+					flag = !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("oauthclientid")) && !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("oauthclientsecret"));
 					if (flag)
 					{
 						clientId = connection.GetConnectionProperty("oauthclientid");
 						clientSecret = connection.GetConnectionProperty("oauthclientsecret");
-						flag = !StringHelper.Ry(connection.GetConnectionProperty("user")) && !StringHelper.Ry(connection.GetConnectionProperty("password"));
+						flag = !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("user")) && !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("password"));
 						if (flag)
 						{
 							requiresAuthorization = true;
@@ -170,7 +170,7 @@ namespace Twitter.Connector
 			flag = defaultClientId.Equals(clientId) || requiresAuthorization;
 			if (!flag)
 			{
-				executionContext.eP("use_app_only_authentication", StringHelper.PL(connection.GetConnectionProperty("useapponlyauthentication"), false).ToString());
+				executionContext.eP("use_app_only_authentication", StringHelper.ParseBoolean(connection.GetConnectionProperty("useapponlyauthentication"), false).ToString());
 			}
 			else
 			{
@@ -192,7 +192,7 @@ namespace Twitter.Connector
 			}
 			// A failure to store a property is ignored, and the request still proceeds with the
 			// values already in hand.
-			flag = !StringHelper.Ry(accessToken);
+			flag = !StringHelper.IsNullOrEmpty(accessToken);
 			if (flag)
 			{
 				try
@@ -203,7 +203,7 @@ namespace Twitter.Connector
 				{
 				}
 			}
-			flag = !StringHelper.Ry(accessTokenSecret);
+			flag = !StringHelper.IsNullOrEmpty(accessTokenSecret);
 			if (flag)
 			{
 				try
@@ -214,7 +214,7 @@ namespace Twitter.Connector
 				{
 				}
 			}
-			flag = !StringHelper.Ry(clientId);
+			flag = !StringHelper.IsNullOrEmpty(clientId);
 			if (flag)
 			{
 				try
@@ -230,13 +230,13 @@ namespace Twitter.Connector
 			executionContext.eP("oauth_client_secret", clientSecret);
 			executionContext.eP("token", accessToken);
 			executionContext.eP("secret_key", accessTokenSecret);
-			flag = !StringHelper.Ry(connection.GetConnectionProperty("searchterms"));
+			flag = !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("searchterms"));
 			if (flag)
 			{
 				executionContext.eP("searchterms", connection.GetConnectionProperty("searchterms"));
 			}
 			// The key changes case here: accountid is read and AccountId is written.
-			flag = !StringHelper.Ry(executionContext.LL("accountid")) || StringHelper.Ry(connection.GetConnectionProperty("accountid"));
+			flag = !StringHelper.IsNullOrEmpty(executionContext.LL("accountid")) || StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("accountid"));
 			if (!flag)
 			{
 				executionContext.eP("AccountId", connection.GetConnectionProperty("accountid"));
@@ -250,7 +250,7 @@ namespace Twitter.Connector
 			while (index < TwitterQueryBase.FilterParameterNames.Length)
 			{
 				string name = TwitterQueryBase.FilterParameterNames[index];
-				bool flag = !StringHelper.Ry(operationContext.WQ(name));
+				bool flag = !StringHelper.IsNullOrEmpty(operationContext.WQ(name));
 				if (flag)
 				{
 					executionContext.eP(name, operationContext.WQ(name));
@@ -261,7 +261,7 @@ namespace Twitter.Connector
 
 		public static string GetSearchTerms(ConnectionInfo connectionInfo)
 		{
-			bool flag = !StringHelper.Ry(connectionInfo.GetConnectionProperty("searchterms"));
+			bool flag = !StringHelper.IsNullOrEmpty(connectionInfo.GetConnectionProperty("searchterms"));
 			string result;
 			if (flag)
 			{
@@ -278,14 +278,14 @@ namespace Twitter.Connector
 		public static string GetAccessToken(ConnectionInfo connectionInfo)
 		{
 			string text = "";
-			bool flag = !StringHelper.Ry(connectionInfo.GetConnectionProperty("oauthaccesstoken"));
+			bool flag = !StringHelper.IsNullOrEmpty(connectionInfo.GetConnectionProperty("oauthaccesstoken"));
 			if (flag)
 			{
 				text = connectionInfo.GetConnectionProperty("oauthaccesstoken");
 			}
 			// An explicit access token wins. The persisted one is used only as a fallback, and the
 			// result is empty when neither exists.
-			flag = !StringHelper.Ry(text) || StringHelper.Ry(connectionInfo.GetConnectionProperty("_persist_oauthaccesstoken"));
+			flag = !StringHelper.IsNullOrEmpty(text) || StringHelper.IsNullOrEmpty(connectionInfo.GetConnectionProperty("_persist_oauthaccesstoken"));
 			if (!flag)
 			{
 				text = connectionInfo.GetConnectionProperty("_persist_oauthaccesstoken");
@@ -296,14 +296,14 @@ namespace Twitter.Connector
 		public static string GetAccessTokenSecret(ConnectionInfo connectionInfo)
 		{
 			string text = "";
-			bool flag = !StringHelper.Ry(connectionInfo.GetConnectionProperty("oauthaccesstokensecret"));
+			bool flag = !StringHelper.IsNullOrEmpty(connectionInfo.GetConnectionProperty("oauthaccesstokensecret"));
 			if (flag)
 			{
 				text = connectionInfo.GetConnectionProperty("oauthaccesstokensecret");
 			}
 			// Same precedence as GetAccessToken: the explicit secret first, then the persisted
 			// one, else empty.
-			flag = !StringHelper.Ry(text) || StringHelper.Ry(connectionInfo.GetConnectionProperty("_persist_oauthaccesstokensecret"));
+			flag = !StringHelper.IsNullOrEmpty(text) || StringHelper.IsNullOrEmpty(connectionInfo.GetConnectionProperty("_persist_oauthaccesstokensecret"));
 			if (!flag)
 			{
 				text = connectionInfo.GetConnectionProperty("_persist_oauthaccesstokensecret");

@@ -73,7 +73,7 @@ namespace Twitter.Connector
                     if (!a.TryGetValue("name", out input))
                         continue;
                     string value;
-                    bool required = a.TryGetValue("required", out value) && StringHelper.PL(value, false);
+                    bool required = a.TryGetValue("required", out value) && StringHelper.ParseBoolean(value, false);
                     string description = a.TryGetValue("desc", out value) || a.TryGetValue("description", out value) ? value : "";
                     parameters.Add(new SpParameterInfo(parameters.Count + 1, name + "." + input, Catalog, Schema, name, input, 1,
                         ColumnInfo.DATA_TYPE_VARCHAR, 2000, 0, !required, required, "string", description, null));
@@ -100,7 +100,7 @@ namespace Twitter.Connector
 
         public ILogger GetLogger()
         {
-            return new FileLogger(GetConnectionProperty("logfile"), StringHelper.Pm(GetConnectionProperty("verbosity"), 1));
+            return new FileLogger(GetConnectionProperty("logfile"), StringHelper.ToInt(GetConnectionProperty("verbosity"), 1));
         }
 
         /// <summary>The script names with a suffix, in their stored form without it, matching a name (null: all).</summary>

@@ -84,7 +84,7 @@ namespace Twitter.Connector
                 if (step.Groups[1].Value == "set" && a.TryGetValue("attr", out value))
                 {
                     string name = value.StartsWith("_input.") ? value.Substring(7) : value;
-                    if (StringHelper.Ry(input.LL(name)) || !value.StartsWith("_input."))
+                    if (StringHelper.IsNullOrEmpty(input.LL(name)) || !value.StartsWith("_input."))
                         input.eP(name, a.TryGetValue("value", out value) ? value : "");
                 }
                 else if (step.Groups[1].Value == "throw")
@@ -238,7 +238,7 @@ namespace Twitter.Connector
             {
                 switch (dataType)
                 {
-                    case ColumnInfo.DATA_TYPE_BOOLEAN: return StringHelper.PL(text, false);
+                    case ColumnInfo.DATA_TYPE_BOOLEAN: return StringHelper.ParseBoolean(text, false);
                     case ColumnInfo.DATA_TYPE_INTEGER: return int.Parse(text, CultureInfo.InvariantCulture);
                     case ColumnInfo.DATA_TYPE_BIGINT: return long.Parse(text, CultureInfo.InvariantCulture);
                     case ColumnInfo.DATA_TYPE_DOUBLE: return double.Parse(text, CultureInfo.InvariantCulture);

@@ -27,7 +27,7 @@ internal class DestroyDirectMessageCommand: TwitterConnectorBase, ICommand
         {
         this.DestroyMessage(Connection.Wu());
       } catch(Exception ex) {
-      throw new ApiException(StringHelper.KL(ex));}
+      throw new ApiException(StringHelper.GetMessage(ex));}
 
       }
     /// <summary>
@@ -38,8 +38,8 @@ internal class DestroyDirectMessageCommand: TwitterConnectorBase, ICommand
       {
       this.RequireAttribute("id");
       this.ConfigureAuthentication();
-      // The id is trimmed before StringHelper.RT is applied.
-      string id = StringHelper.RT(Connection.WQ("id").Trim());
+      // The id is trimmed before StringHelper.StripBrackets is applied.
+      string id = StringHelper.StripBrackets(Connection.WQ("id").Trim());
       string url = "https://api.twitter.com/1.1/direct_messages/events/destroy.json";
       ItemBag parameters = new ItemBag();
       parameters.E("id",id);

@@ -45,7 +45,7 @@ namespace Twitter.Connector {
             if (lookUp.Equals(ErrorFactory.B)) {
                 string translated = this.messages.M(defaultMessage);
                 // A missing or empty translation falls back to the English message.
-                if (!StringHelper.Ry(translated)) {
+                if (!StringHelper.IsNullOrEmpty(translated)) {
                     message = translated;
                 }
             }

@@ -272,21 +272,21 @@ namespace Twitter.Connector
 				skip = !(value is byte[]);
 				if (!skip)
 				{
-					text = StringHelper.KM((byte[])value);
+					text = StringHelper.FromUtf8((byte[])value);
 				}
 				else
 				{
 					skip = !(value is BinaryBlob);
 					if (!skip)
 					{
-						text = StringHelper.KM(StringHelper.V((BinaryBlob)value));
+						text = StringHelper.FromUtf8(StringHelper.GetBytes((BinaryBlob)value));
 					}
 					else
 					{
 						skip = !(value is System.IO.Stream);
 						if (!skip)
 						{
-							text = StringHelper.KM(StringHelper.V(new BinaryBlob((System.IO.Stream)value)));
+							text = StringHelper.FromUtf8(StringHelper.GetBytes(new BinaryBlob((System.IO.Stream)value)));
 						}
 						else
 						{

@@ -27,7 +27,7 @@ internal class GetDirectMessageCommand: TwitterConnectorBase, ICommand
         {
         this.GetMessage(Connection.Wu());
       } catch(Exception ex) {
-      throw new ApiException(StringHelper.KL(ex));}
+      throw new ApiException(StringHelper.GetMessage(ex));}
 
       }
     /// <summary>
@@ -38,11 +38,11 @@ internal class GetDirectMessageCommand: TwitterConnectorBase, ICommand
       {
       this.RequireAttribute("id");
       this.ConfigureAuthentication();
-      string id = StringHelper.RT(Connection.WQ("id").Trim());
+      string id = StringHelper.StripBrackets(Connection.WQ("id").Trim());
       string url = "https://api.twitter.com/1.1/direct_messages/events/show.json";
       ItemBag parameters = new ItemBag();
       parameters.E("id",id);
-      if(!StringHelper.Ry(Connection.WQ("include_entities")))
+      if(!StringHelper.IsNullOrEmpty(Connection.WQ("include_entities")))
         {
         parameters.E("include_entities",Connection.WQ("include_entities"));
         }

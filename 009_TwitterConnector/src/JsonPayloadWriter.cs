@@ -66,26 +66,26 @@ namespace Twitter.Connector
 				{
 					F.Ft("{\"odata.metadata\":\"");
 				}
-				F.Ft(base.R).Ft("$metadata#").Ft(StringHelper.RT(bmx)).Ft("\",");
+				F.Ft(base.R).Ft("$metadata#").Ft(StringHelper.StripBrackets(bmx)).Ft("\",");
 				
 				string inlinecount = "";
 				string count = RequestInput.yO("odata:return_count", true);
 				if (this.ODataVersion < ODataFeedWriter.Version4)
 				{
 					String rtcount = RequestInput.yO("odata:inlinecount", true);
-					if (StringHelper.PG(rtcount, "allpages"))
+					if (StringHelper.EqualsOrdinal(rtcount, "allpages"))
 					{
 						inlinecount = "\"odata.count\":" + (count == null ? "0" : count) + ",";
 					}
 				}
 				else
 				{
-					if (StringHelper.PL(RequestInput.yO("odata:count", true), false) || !StringHelper.Ry(RequestInput.yO("odata:return_count", false)))
+					if (StringHelper.ParseBoolean(RequestInput.yO("odata:count", true), false) || !StringHelper.IsNullOrEmpty(RequestInput.yO("odata:return_count", false)))
 					{
 						inlinecount = "\"@odata.count\":" + (count == null ? "0" : count) + ",";
 					}
 				}
-				if (!StringHelper.Ry(inlinecount))
+				if (!StringHelper.IsNullOrEmpty(inlinecount))
 				{
 					F.Ft(inlinecount);
 				}
@@ -137,11 +137,11 @@ namespace Twitter.Connector
                 {
                     if (this.ODataVersion >= ODataFeedWriter.Version4)
                     {
-                        F.Ft("\"@odata.context\":\"").Ft(base.R).Ft("$metadata#").Ft(StringHelper.RT(bmx)).Ft("/$entity\"");
+                        F.Ft("\"@odata.context\":\"").Ft(base.R).Ft("$metadata#").Ft(StringHelper.StripBrackets(bmx)).Ft("/$entity\"");
                     }
                     else
                     {
-                        F.Ft("\"odata.metadata\":\"").Ft(base.R).Ft("$metadata#").Ft(StringHelper.RT(bmx)).Ft("/@Element\"");
+                        F.Ft("\"odata.metadata\":\"").Ft(base.R).Ft("$metadata#").Ft(StringHelper.StripBrackets(bmx)).Ft("/@Element\"");
                     }
                     this.q();
                 }
@@ -165,7 +165,7 @@ namespace Twitter.Connector
 			for (int r = 1; r <= pRow.i("relationship:name"); r++)
 			{
                 relname = pRow.l("relationship:name", r);
-				tablename = StringHelper.Rp(relname);
+				tablename = StringHelper.ToLower(relname);
 				reltable = pRow.l("relationship:table", r);
 
 				// find the metadata fields
@@ -181,8 +181,8 @@ namespace Twitter.Connector
                 // Filter out non select fields
                 StringCollection<String> selectFields = (StringCollection<String>)A.q(tablename);
 
-                int count = StringHelper.Pm(pRow.h(tablename + "_count"), 0);
-                if (StringHelper.Ra(reltype) == 1) {
+                int count = StringHelper.ToInt(pRow.h(tablename + "_count"), 0);
+                if (StringHelper.ToInt(reltype) == 1) {
                     // is one
                     count = 1;
                 }
@@ -223,9 +223,9 @@ namespace Twitter.Connector
                     if (this.ODataVersion < ODataFeedWriter.Version3)
                     {
                         string key = pRow.l(tablename + "_key", (c + 1));
-                        if (!StringHelper.Ry(key))
+                        if (!StringHelper.IsNullOrEmpty(key))
                         {
-                            if (StringHelper.PB(pRow.l(tablename + "_key_type", (c + 1)), "string"))
+                            if (StringHelper.EqualsIgnoreCase(pRow.l(tablename + "_key_type", (c + 1)), "string"))
                             {
                                 key = "'" + key + "'";
                             }
@@ -247,7 +247,7 @@ namespace Twitter.Connector
 
 						// get a column value		
 						string value = pRow.h(columns[a] + "_" + c);
-                        if (canbeempty && !StringHelper.Ry(value)) {
+                        if (canbeempty && !StringHelper.IsNullOrEmpty(value)) {
                             canbeempty = false;
                         }
 
@@ -268,7 +268,7 @@ namespace Twitter.Connector
 
                 if (!canbeempty)
                 {
-                    if (StringHelper.Ra(reltype) == 0)
+                    if (StringHelper.ToInt(reltype) == 0)
                     {
                         F.Ft("[" ).Ft(bm).Ft("]");
                     }
@@ -279,7 +279,7 @@ namespace Twitter.Connector
                 }
                 else
 				{
-                    if (StringHelper.Ra(reltype) == 0)
+                    if (StringHelper.ToInt(reltype) == 0)
                     {
                         F.Ft("[]" );
                     }
@@ -302,7 +302,7 @@ namespace Twitter.Connector
 				string key = (string)i.Lg();
 				ODataFeedWriter.FeedColumn kv = p(key);
 
-				string tableName = StringHelper.Rp(kv.Y);
+				string tableName = StringHelper.ToLower(kv.Y);
 				if (base.D.M() > 0 && !base.D.ContainsKey("*") && !base.D.ContainsKey(tableName))
 				{
 					// ignore this pair because it's not something that the user has requested
@@ -457,7 +457,7 @@ namespace Twitter.Connector
 
 			if (null != name)
 			{
-				if (StringHelper.Ry(uri))
+				if (StringHelper.IsNullOrEmpty(uri))
 				{
 					uri = C.ToString();
 				}
@@ -478,7 +478,7 @@ namespace Twitter.Connector
 
 		private void RemoveTrailingComma(TextBuilder SC)
 		{
-			if (StringHelper.PG(", ", StringHelper2.X(SC, SC.q() - ", ".Length)))
+			if (StringHelper.EqualsOrdinal(", ", StringHelper2.X(SC, SC.q() - ", ".Length)))
 			{
 				SC.q(SC.q() - ", ".Length, SC.q());
 			}

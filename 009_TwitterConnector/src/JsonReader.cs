@@ -67,7 +67,7 @@ namespace Twitter.Connector
 
         private void Read(string text, ItemBag paging, string path, bool emit)
         {
-            if (StringHelper.Ry(text) || StringHelper.Ry(text.Trim()))
+            if (StringHelper.IsNullOrEmpty(text) || StringHelper.IsNullOrEmpty(text.Trim()))
                 return;
             object root = Parse(text);
 

@@ -17,7 +17,7 @@ namespace Twitter.Connector
 			if (!bms)
 				InitializeService(pResult);
 
-			bool continueOn = pRow == null || StringHelper.Ry(pRow.h("odata:name"))
+			bool continueOn = pRow == null || StringHelper.IsNullOrEmpty(pRow.h("odata:name"))
                 || Helpers.p(pRow.h("odata:kind"), "FunctionImport");
 			if (!continueOn)
 			{
@@ -29,15 +29,15 @@ namespace Twitter.Connector
 
 				if (this.ODataVersion > Version3)
 				{
-					F.Ft("{\"name\":\"").Ft(JsonEscaper.X(pRow.h("odata:name"))).Ft("\",\"kind\":\"").Ft(JsonEscaper.X(pRow.h("odata:kind"))).Ft("\",\"url\":\"").Ft(JsonEscaper.X(StringHelper.RT(pRow.h("odata:name")))).Ft("\"}");
+					F.Ft("{\"name\":\"").Ft(JsonEscaper.X(pRow.h("odata:name"))).Ft("\",\"kind\":\"").Ft(JsonEscaper.X(pRow.h("odata:kind"))).Ft("\",\"url\":\"").Ft(JsonEscaper.X(StringHelper.StripBrackets(pRow.h("odata:name")))).Ft("\"}");
 				}
 				else if (this.ODataVersion > Version2)
 				{
-					F.Ft("{\"name\":\"").Ft(JsonEscaper.X(pRow.h("odata:name"))).Ft("\",\"url\":\"").Ft(JsonEscaper.X(StringHelper.RT(pRow.h("odata:name")))).Ft("\"}");
+					F.Ft("{\"name\":\"").Ft(JsonEscaper.X(pRow.h("odata:name"))).Ft("\",\"url\":\"").Ft(JsonEscaper.X(StringHelper.StripBrackets(pRow.h("odata:name")))).Ft("\"}");
 				}
 				else
 				{
-					F.Ft("\"").Ft(JsonEscaper.X(StringHelper.RT(pRow.h("odata:name")))).Ft("\"");
+					F.Ft("\"").Ft(JsonEscaper.X(StringHelper.StripBrackets(pRow.h("odata:name")))).Ft("\"");
 				}
 				entryCount++;
 

@@ -157,7 +157,7 @@ namespace Twitter.Connector
               scope.V();
              }
            }
-          else if (StringHelper.Ry(c) || !(U.D()==0 || U.D()==1))
+          else if (StringHelper.IsNullOrEmpty(c) || !(U.D()==0 || U.D()==1))
            {
             if (!scope.E())
              {
@@ -183,7 +183,7 @@ namespace Twitter.Connector
      {
       // A value that ends a keyed element inside a gathered scope is written only by its position,
       // not by its plain path.
-      if (this.IsKeyPending && StringHelper.Ry(c))
+      if (this.IsKeyPending && StringHelper.IsNullOrEmpty(c))
        {
         if (ClosingBracketSeen)
          {

@@ -156,7 +156,7 @@ namespace Twitter.Connector
      {
       try
        {
-        bool d=StringHelper.Ry(c);
+        bool d=StringHelper.IsNullOrEmpty(c);
         int s;
         if (!Scope.w())
          {
@@ -236,7 +236,7 @@ namespace Twitter.Connector
     protected internal override void WriteProperty(string c)
      {
       string d=akf.U(ajv);
-      if (!D && !StringHelper.Ry(g) && g.Equals(d))
+      if (!D && !StringHelper.IsNullOrEmpty(g) && g.Equals(d))
        {
         P=this.b;
        }

@@ -131,11 +131,11 @@ namespace Twitter.Connector
         base.WriteEnd(c);
         // Only non-empty end tokens pop Path, which keeps each Pop paired with the Push made for
         // the same container.
-        if (!StringHelper.Ry(c))
+        if (!StringHelper.IsNullOrEmpty(c))
          {
           Pop();
          }
-        if (ArrayPending && aju.E() && StringHelper.Ry(c) && ajv.q()==aju.G().Length)
+        if (ArrayPending && aju.E() && StringHelper.IsNullOrEmpty(c) && ajv.q()==aju.G().Length)
          {
           UpdateCounts(false);
          }
@@ -149,7 +149,7 @@ namespace Twitter.Connector
     protected internal override void WriteProperty(string c)
      {
       // A value straight inside an array can be mapped by its position, as in "path[3]".
-      if (ClosingBracketSeen && StringHelper.Ry(c))
+      if (ClosingBracketSeen && StringHelper.IsNullOrEmpty(c))
        {
         int d=base.U.q()-1;
         string s=akf.U(Path)+"["+base.U.G(d)+"]";
@@ -202,7 +202,7 @@ namespace Twitter.Connector
         d.Lu(true);
         d.Lm(aju.i());
         d.Ln(aju.X());
-        if (EmitMode==2 && !StringHelper.Ry(countPrefix) && (keyColumn<0 || StringHelper.Ry(d.LL(keyColumn))))
+        if (EmitMode==2 && !StringHelper.IsNullOrEmpty(countPrefix) && (keyColumn<0 || StringHelper.IsNullOrEmpty(d.LL(keyColumn))))
          {
           continue;
          }
@@ -288,7 +288,7 @@ namespace Twitter.Connector
            }
           else if (d.Length + (c ? 2 : 0) == aju.G().Length)
            {
-            if (!StringHelper.Ry(countPrefix))
+            if (!StringHelper.IsNullOrEmpty(countPrefix))
              {
               string t=d.ToString()+"/"+countPrefix+KeySuffix;
               if (base.e.ContainsKey(t))
@@ -324,7 +324,7 @@ namespace Twitter.Connector
            }
           else if (aju.G().Equals(StringHelper2.N(d, 0, d.LastIndexOf("/"))+"/"+JsonStreamCore.o))
            {
-            if (!StringHelper.Ry(countPrefix))
+            if (!StringHelper.IsNullOrEmpty(countPrefix))
              {
               string t=aju.G()+"/"+countPrefix+KeySuffix;
               if (base.e.ContainsKey(t))

@@ -27,7 +27,7 @@ internal class ListDirectMessagesCommand: TwitterConnectorBase, ICommand, IResum
         {
         this.ListMessages(Connection.Wu());
       } catch(Exception ex) {
-      throw new ApiException(StringHelper.KL(ex));}
+      throw new ApiException(StringHelper.GetMessage(ex));}
 
       }
     /// <summary>
@@ -39,24 +39,24 @@ internal class ListDirectMessagesCommand: TwitterConnectorBase, ICommand, IResum
       string url = "https://api.twitter.com/1.1/direct_messages/events/list.json";
       ItemBag parameters = new ItemBag();
       // min_id is sent as since_id on every page, including cursor pages.
-      if(!StringHelper.Ry(Connection.WQ("min_id")))
+      if(!StringHelper.IsNullOrEmpty(Connection.WQ("min_id")))
         {
         parameters.E("since_id",Connection.WQ("min_id"));
         }
       // A paging cursor takes priority, and max_id is ignored whenever a nextpagetoken is present.
-      if(!StringHelper.Ry(Connection.WQ("nextpagetoken")))
+      if(!StringHelper.IsNullOrEmpty(Connection.WQ("nextpagetoken")))
         {
         parameters.E("cursor",Connection.WQ("nextpagetoken"));
         }
-      else if(!StringHelper.Ry(Connection.WQ("max_id")))
+      else if(!StringHelper.IsNullOrEmpty(Connection.WQ("max_id")))
         {
         parameters.E("max_id",Connection.WQ("max_id"));
         }
-      if(!StringHelper.Ry(Connection.WQ("include_entities")))
+      if(!StringHelper.IsNullOrEmpty(Connection.WQ("include_entities")))
         {
         parameters.E("include_entities",Connection.WQ("include_entities"));
         }
-      if(!StringHelper.Ry(Connection.WQ("skip_status")))
+      if(!StringHelper.IsNullOrEmpty(Connection.WQ("skip_status")))
         {
         parameters.E("skip_status",Connection.WQ("skip_status"));
         }

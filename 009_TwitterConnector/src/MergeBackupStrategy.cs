@@ -25,7 +25,7 @@ namespace Twitter.Connector
                 sqlTable2 = Context.bb(sqlTable, sqlTable2, true);
             } catch (System.Exception e2) {
                 if (Logger != null) {
-                    Logger.Log(2, "", "Unable to create the backup table of the '{0}' for backup. Error: {1}", sqlTable.GetFullName(), StringHelper.KL(e2));
+                    Logger.Log(2, "", "Unable to create the backup table of the '{0}' for backup. Error: {1}", sqlTable.GetFullName(), StringHelper.GetMessage(e2));
                 }
                 throw;
             }
@@ -35,7 +35,7 @@ namespace Twitter.Connector
                 BackupState = BackedUpState;
             } catch (System.Exception e4) {
                 if (Logger != null) {
-                    Logger.Log(2, "", "Unable to merge the original table '{0}' to the backup table for backup. Error: {1}", sqlTable.GetFullName(), StringHelper.KL(e4));
+                    Logger.Log(2, "", "Unable to merge the original table '{0}' to the backup table for backup. Error: {1}", sqlTable.GetFullName(), StringHelper.GetMessage(e4));
                 }
                 throw;
             }
@@ -52,7 +52,7 @@ namespace Twitter.Connector
                 TableCommands.B(Context, sqlTable);
             } catch (System.Exception e2) {
                 if (Logger != null) {
-                    Logger.Log(2, "", "Unable to clear rows of the original table '{0}'. Error: {1}", sqlTable.GetFullName(), StringHelper.KL(e2));
+                    Logger.Log(2, "", "Unable to clear rows of the original table '{0}'. Error: {1}", sqlTable.GetFullName(), StringHelper.GetMessage(e2));
                 }
                 throw;
             }
@@ -65,7 +65,7 @@ namespace Twitter.Connector
                 BackupState = OriginalState;
             } catch (System.Exception e4) {
                 if (Logger != null) {
-                    Logger.Log(2, "", "Unable to merge the backup table back to the original table '{0}' for restoration. Error: {1}", sqlTable.GetFullName(), StringHelper.KL(e4));
+                    Logger.Log(2, "", "Unable to merge the backup table back to the original table '{0}' for restoration. Error: {1}", sqlTable.GetFullName(), StringHelper.GetMessage(e4));
                 }
                 throw;
             }

@@ -116,44 +116,44 @@ namespace Twitter.Connector {
             ColumnInfo[] ret = null;
             // Metadata Tables
 
-            if (StringHelper.PB("sys_catalogs", table)) {
+            if (StringHelper.EqualsIgnoreCase("sys_catalogs", table)) {
                 metadataFormatter = GetCatalogsMetadata();
-            } else if (StringHelper.PB("sys_schemas", table)) {
+            } else if (StringHelper.EqualsIgnoreCase("sys_schemas", table)) {
                 metadataFormatter = GetSchemasMetadata();
-            } else if (StringHelper.PB("sys_tables", table)) {
+            } else if (StringHelper.EqualsIgnoreCase("sys_tables", table)) {
                 metadataFormatter = GetTablesMetadata();
-            } else if (StringHelper.PB("sys_views", table)) {
+            } else if (StringHelper.EqualsIgnoreCase("sys_views", table)) {
                 metadataFormatter = GetViewsMetadata();
-            } else if (StringHelper.PB("sys_tablesviews", table)) {
+            } else if (StringHelper.EqualsIgnoreCase("sys_tablesviews", table)) {
                 metadataFormatter = GetTablesViewsMetadata();
-            } else if (StringHelper.PB("sys_tablecolumns", table)) {
+            } else if (StringHelper.EqualsIgnoreCase("sys_tablecolumns", table)) {
                 metadataFormatter = GetTableColumnsMetadata();
-            } else if (StringHelper.PB("sys_viewcolumns", table)) {
+            } else if (StringHelper.EqualsIgnoreCase("sys_viewcolumns", table)) {
                 metadataFormatter = GetViewColumnsMetadata();
-            } else if (StringHelper.PB("sys_procedures", table)) {
+            } else if (StringHelper.EqualsIgnoreCase("sys_procedures", table)) {
                 metadataFormatter = GetProceduresMetadata();
-            } else if (StringHelper.PB("sys_procedureparameters", table)) {
+            } else if (StringHelper.EqualsIgnoreCase("sys_procedureparameters", table)) {
                 metadataFormatter = GetProcedureParametersMetadata();
-            } else if (StringHelper.PB("sys_keycolumns", table)) {
+            } else if (StringHelper.EqualsIgnoreCase("sys_keycolumns", table)) {
                 metadataFormatter = GetKeyColumnsMetadata();
-            } else if (StringHelper.PB("sys_foreignkeys", table)) {
+            } else if (StringHelper.EqualsIgnoreCase("sys_foreignkeys", table)) {
                 metadataFormatter = GetForeignKeysMetadata();
-            } else if (StringHelper.PB("sys_connection_props", table)
-                || StringHelper.PB("sys_connection_properties", table)) {
+            } else if (StringHelper.EqualsIgnoreCase("sys_connection_props", table)
+                || StringHelper.EqualsIgnoreCase("sys_connection_properties", table)) {
                 metadataFormatter = GetConnectionPropsMetadata();
-            } else if (StringHelper.PB("sys_sqlinfo", table)) {
+            } else if (StringHelper.EqualsIgnoreCase("sys_sqlinfo", table)) {
                 metadataFormatter = GetSqlInfoMetadata();
-            } else if (StringHelper.PB("sys_querystats", table)) {
+            } else if (StringHelper.EqualsIgnoreCase("sys_querystats", table)) {
                 metadataFormatter = GetQueryStatsMetadata();
-            } else if (StringHelper.PB("sys_syncstatus", table)) {
+            } else if (StringHelper.EqualsIgnoreCase("sys_syncstatus", table)) {
                 metadataFormatter = GetSyncStatusMetadata();
-            } else if (StringHelper.PB("sys_identity", table)) {
+            } else if (StringHelper.EqualsIgnoreCase("sys_identity", table)) {
                 metadataFormatter = GetIdentityMetadata();
-            } else if (StringHelper.PB("sys_indexes", table)) {
+            } else if (StringHelper.EqualsIgnoreCase("sys_indexes", table)) {
                 metadataFormatter = GetIndexesMetadata();
-            } else if (StringHelper.PB("sys_options", table)) {
+            } else if (StringHelper.EqualsIgnoreCase("sys_options", table)) {
                 metadataFormatter = GetOptionsMetadata();
-            } else if (StringHelper.PB("sys_information", table)) {
+            } else if (StringHelper.EqualsIgnoreCase("sys_information", table)) {
                 metadataFormatter = GetInformationMetadata();
             } else {
                 throw new ConnectorException("", MessageFormatter2.V("The table [{0}] does not exist.", new object[] { table }));
@@ -182,10 +182,10 @@ namespace Twitter.Connector {
 
             // Binding and visiting only happen when the statement names a table. The formatter is
             // registered under the lowercased table name that the binder looks up.
-            if (t != null && !StringHelper.Ry(t.GetName())) {
+            if (t != null && !StringHelper.IsNullOrEmpty(t.GetName())) {
                 ColumnInfo[] cols = GetColumns(t.GetCatalog(), t.GetSchema(), t.GetName());
 
-                if (!StringHelper.Ry(stmt.GetTableName())) {
+                if (!StringHelper.IsNullOrEmpty(stmt.GetTableName())) {
                     formatters.V(stmt.GetTableName().ToLower(), new ColumnSource(cols));
                 }
 
@@ -205,7 +205,7 @@ namespace Twitter.Connector {
             string tbname = null;
             string scname = null;
             bool isUnMapped = false;
-            isUnMapped = StringHelper.PL(this.GetCriteriaValue((SqlQueryStatement)stmt, "IsPseudoColumn", param), false);
+            isUnMapped = StringHelper.ParseBoolean(this.GetCriteriaValue((SqlQueryStatement)stmt, "IsPseudoColumn", param), false);
             string catalog = this.GetCriteriaValue((SqlQueryStatement)stmt, "CatalogName", param);
             // The three name criteria are resolved in remote-query mode so that patterns are kept.
             // Each pattern is then either turned into a plain name or left as a pattern, depending
@@ -218,17 +218,17 @@ namespace Twitter.Connector {
             // When a pattern is present and Us returns true, the exact name is set to null. The
             // row builder then filters by the pattern instead of passing a name to the backend.
             if (schemaNamePattern != null) {
-                scname = StringHelper.Us(schemaNamePattern, stringbuilder) ? null : stringbuilder.ToString();
+                scname = StringHelper.HasWildcards(schemaNamePattern, stringbuilder) ? null : stringbuilder.ToString();
             } else {
                 scname = GetCriteriaValue((SqlQueryStatement)stmt, "SchemaName", param);
             }
             if (tableNamePattern != null) {
-                tbname = StringHelper.Us(tableNamePattern, stringbuilder) ? null : stringbuilder.ToString();
+                tbname = StringHelper.HasWildcards(tableNamePattern, stringbuilder) ? null : stringbuilder.ToString();
             } else {
                 tbname = GetCriteriaValue((SqlQueryStatement)stmt, "TableName", param);
             }
             if (columnNamePattern != null) {
-                colname = StringHelper.Us(columnNamePattern, stringbuilder) ? null : stringbuilder.ToString();
+                colname = StringHelper.HasWildcards(columnNamePattern, stringbuilder) ? null : stringbuilder.ToString();
             } else {
                 colname = GetCriteriaValue((SqlQueryStatement)stmt, "ColumnName", param);
             }
@@ -240,30 +240,30 @@ namespace Twitter.Connector {
 
             IResultSink<ExecutionContext2> rows = null;
             if (stmt.GetCriteria() == null || (result != null && !result.Equals(false))) {
-                if (StringHelper.PB("sys_catalogs", stmt.GetTableName())) {
+                if (StringHelper.EqualsIgnoreCase("sys_catalogs", stmt.GetTableName())) {
                     rows = GetCatalogRows(customCatalogs);
-                } else if (StringHelper.PB("sys_schemas", stmt.GetTableName())) {
+                } else if (StringHelper.EqualsIgnoreCase("sys_schemas", stmt.GetTableName())) {
                     rows = GetSchemaRows(catalog);
-                } else if (StringHelper.PB("sys_tables", stmt.GetTableName())) {
+                } else if (StringHelper.EqualsIgnoreCase("sys_tables", stmt.GetTableName())) {
                     var types = this.GetCriteriaValues(stmt, "TableType", param);
                     rows = GetTableRows(catalog, scname, tbname, types, customTables);
-                } else if (StringHelper.PB("sys_views", stmt.GetTableName())) {
+                } else if (StringHelper.EqualsIgnoreCase("sys_views", stmt.GetTableName())) {
                     rows = this.GetViewRows(catalog, scname, tbname, customViews);
-                } else if (StringHelper.PB("sys_tablesviews", stmt.GetTableName())) {
+                } else if (StringHelper.EqualsIgnoreCase("sys_tablesviews", stmt.GetTableName())) {
                     rows = GetTablesViewsRows(catalog, scname, tbname);
-                } else if (StringHelper.PB("sys_tablecolumns", stmt.GetTableName())) {
+                } else if (StringHelper.EqualsIgnoreCase("sys_tablecolumns", stmt.GetTableName())) {
                     var tmp = GetCriteriaValue((SqlQueryStatement)stmt, "IsKey", param);
-                    var isKey = StringHelper.PL(tmp, false);
+                    var isKey = StringHelper.ParseBoolean(tmp, false);
                     // keyType 3 limits the result to key columns and routes the lookup through the
                     // key-aware column source. keyType 1 asks for ordinary column descriptions.
                     rows = GetColumnRows(catalog, scname, tbname, colname, isKey ? 3 : 1, isUnMapped, customTableColumns);
-                } else if (StringHelper.PB("sys_viewcolumns", stmt.GetTableName())) {
+                } else if (StringHelper.EqualsIgnoreCase("sys_viewcolumns", stmt.GetTableName())) {
                     var tmp = GetCriteriaValue((SqlQueryStatement)stmt, "IsKey", param);
-                    var isKey = StringHelper.PL(tmp, false);
+                    var isKey = StringHelper.ParseBoolean(tmp, false);
                     rows = GetColumnRows(catalog, scname, tbname, colname, isKey ? 3 : 1, isUnMapped, customViewColumns);
-                } else if (StringHelper.PB("sys_indexes", stmt.GetTableName())) {
+                } else if (StringHelper.EqualsIgnoreCase("sys_indexes", stmt.GetTableName())) {
                     rows = this.GetIndexRows(catalog, scname, tbname);
-                } else if (StringHelper.PB("sys_procedures", stmt.GetTableName())) {
+                } else if (StringHelper.EqualsIgnoreCase("sys_procedures", stmt.GetTableName())) {
                     // The procedure tables read catalog and schema again in plain mode, replacing
                     // the pattern-resolved values taken above.
                     catalog = GetCriteriaValue((SqlQueryStatement)stmt, "CatalogName", param);
@@ -274,22 +274,22 @@ namespace Twitter.Connector {
                     // procedureNamePattern must be set before GetProcedureRows, which reads it as
                     // a filter.
                     procedureNamePattern = spname;
-                    spname = StringHelper.Us(procedureNamePattern, stringbuilder) ? null : stringbuilder.ToString();
+                    spname = StringHelper.HasWildcards(procedureNamePattern, stringbuilder) ? null : stringbuilder.ToString();
 
                     rows = this.GetProcedureRows(catalog, scname, spname, stype);
-                } else if (StringHelper.PB("sys_procedureparameters", stmt.GetTableName())) {
+                } else if (StringHelper.EqualsIgnoreCase("sys_procedureparameters", stmt.GetTableName())) {
                     catalog = GetCriteriaValue((SqlQueryStatement)stmt, "CatalogName", param);
                     scname = GetCriteriaValue((SqlQueryStatement)stmt, "SchemaName", param);
                     var spname = GetCriteriaValue((SqlQueryStatement)stmt, "ProcedureName", param);
                     var pname = GetCriteriaValue((SqlQueryStatement)stmt, "ColumnName", param);
 
                     procedureNamePattern = spname;
-                    spname = StringHelper.Us(procedureNamePattern, stringbuilder) ? null : stringbuilder.ToString();
+                    spname = StringHelper.HasWildcards(procedureNamePattern, stringbuilder) ? null : stringbuilder.ToString();
 
                     rows = this.GetProcedureParameterRows(catalog, scname, spname, pname);
-                } else if (StringHelper.PB("sys_keycolumns", stmt.GetTableName())) {
+                } else if (StringHelper.EqualsIgnoreCase("sys_keycolumns", stmt.GetTableName())) {
                     var tmp = GetCriteriaValue((SqlQueryStatement)stmt, "IsForeignKey", param);
-                    var isFK = StringHelper.PL(tmp, false);
+                    var isFK = StringHelper.ParseBoolean(tmp, false);
 
                     // keyType encodes the request. 2 returns primary and imported foreign keys, 3
                     // only primary keys, and 4 only imported foreign keys. IsForeignKey takes
@@ -299,31 +299,31 @@ namespace Twitter.Connector {
                         keyType = 4;
                     } else {
                         var tmp2 = GetCriteriaValue((SqlQueryStatement)stmt, "IsKey", param);
-                        var isKey = StringHelper.PL(tmp2, false);
+                        var isKey = StringHelper.ParseBoolean(tmp2, false);
                         if (isKey) {
                             keyType = 3;
                         }
                     }
 
                     rows = GetKeyColumnRows(catalog, scname, tbname, colname, keyType, isUnMapped, null);
-                } else if (StringHelper.PB("sys_foreignkeys", stmt.GetTableName())) {
+                } else if (StringHelper.EqualsIgnoreCase("sys_foreignkeys", stmt.GetTableName())) {
                     // 5 returns imported foreign keys. 6 returns exported ones, and is chosen only
                     // when ForeignKeyType equals FOREIGNKEY_TYPE_EXPORT.
                     int keyType = 5;
                     var tmp2 = GetCriteriaValue((SqlQueryStatement)stmt, "ForeignKeyType", param);
-                    if (StringHelper.PB("FOREIGNKEY_TYPE_EXPORT", tmp2)) {
+                    if (StringHelper.EqualsIgnoreCase("FOREIGNKEY_TYPE_EXPORT", tmp2)) {
                         keyType = 6;
                     }
                     rows = GetForeignKeyRows(catalog, scname, tbname, colname, keyType, isUnMapped, null);
-                } else if (StringHelper.PB("sys_connection_props", stmt.GetTableName())
-                    || StringHelper.PB("sys_connection_properties", stmt.GetTableName())) {
+                } else if (StringHelper.EqualsIgnoreCase("sys_connection_props", stmt.GetTableName())
+                    || StringHelper.EqualsIgnoreCase("sys_connection_properties", stmt.GetTableName())) {
                     PropertyMetadataCollection vals = ProviderInfo.GetConnectionProperties();
                     IResultSink<string> propNames = this.connection.ListConnectionPropertyNames();
                     // Properties named RTK, OAuthClientId or OAuthClientSecret keep their listed
                     // metadata but never get their Value filled in. Other properties get the
                     // current value only when the connection lists them.
                     for (int i = 0; i < vals.i(); i++) {
-                        var name = StringHelper.Rp(vals.q(i).LL("PropertyName"));
+                        var name = StringHelper.ToLower(vals.q(i).LL("PropertyName"));
                         // strip RTK or oauth values
                         if (StringHelper2.V(name, "RTK") || StringHelper2.V(name, "OAuthClientId") || StringHelper2.V(name, "OAuthClientSecret")) {
                             continue;
@@ -366,22 +366,22 @@ namespace Twitter.Connector {
                     vals.U();
 
                     rows = vals.w();
-                } else if (StringHelper.PB("sys_sqlinfo", stmt.GetTableName())) {
+                } else if (StringHelper.EqualsIgnoreCase("sys_sqlinfo", stmt.GetTableName())) {
                     // sys_sqlinfo and sys_options get the raw criteria node because they apply a
                     // simple filter themselves rather than taking values out of it.
                     rows = this.GetSqlInfoRows(stmt.GetCriteria(), this.connection);
-                } else if (StringHelper.PB("sys_querystats", stmt.GetTableName())) {
+                } else if (StringHelper.EqualsIgnoreCase("sys_querystats", stmt.GetTableName())) {
                     var id = GetCriteriaValue((SqlQueryStatement)stmt, "Id", param);
                     var connid = GetCriteriaValue((SqlQueryStatement)stmt, "ConnectionId", param);
                     rows = GetQueryStatsRows(connid, id);
-                } else if (StringHelper.PB("sys_syncstatus", stmt.GetTableName())) {
+                } else if (StringHelper.EqualsIgnoreCase("sys_syncstatus", stmt.GetTableName())) {
                     var syncQuery = GetCriteriaValue((SqlQueryStatement)stmt, "Query", param);
                     rows = this.GetSyncStatusRows(syncQuery);
-                } else if (StringHelper.PB("sys_identity", stmt.GetTableName())) {
+                } else if (StringHelper.EqualsIgnoreCase("sys_identity", stmt.GetTableName())) {
                     rows = this.GetIdentityRows();
-                } else if (StringHelper.PB("sys_options", stmt.GetTableName())) {
+                } else if (StringHelper.EqualsIgnoreCase("sys_options", stmt.GetTableName())) {
                     rows = GetOptionRows(stmt.GetCriteria());
-                } else if (StringHelper.PB("sys_information", stmt.GetTableName())) {
+                } else if (StringHelper.EqualsIgnoreCase("sys_information", stmt.GetTableName())) {
                     rows = GetInformationRows();
                 }
             }
@@ -404,7 +404,7 @@ namespace Twitter.Connector {
                 // kept as the cause.
                 catalogs = this.connection.Catalogs();
             } catch (Exception e) {
-                throw new ConnectorException("GetSchemas", StringHelper.KL(e), e);
+                throw new ConnectorException("GetSchemas", StringHelper.GetMessage(e), e);
             }
 
             IResultSink<ExecutionContext2> ret = new IResultSink<ExecutionContext2>();
@@ -428,7 +428,7 @@ namespace Twitter.Connector {
             try {
                 schemas = this.connection.Schemas(catalog);
             } catch (Exception e) {
-                throw new ConnectorException("GetCatalogs", StringHelper.KL(e), e);
+                throw new ConnectorException("GetCatalogs", StringHelper.GetMessage(e), e);
             }
 
             IResultSink<ExecutionContext2> ret = new IResultSink<ExecutionContext2>();
@@ -468,15 +468,15 @@ namespace Twitter.Connector {
                     tables = this.connection.Tables(catalog, scname, tbname, tableTypes, filter);
                 }
             } catch (Exception e) {
-                throw new ConnectorException(VI.BVr("", 22268), StringHelper.KL(e), e);
+                throw new ConnectorException(VI.BVr("", 22268), StringHelper.GetMessage(e), e);
             }
 
             // A pattern is applied as a post-filter only when it is non-null and Us returns true
             // for it. The same test is used by every row builder below.
-            if (StringHelper.Us(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
+            if (StringHelper.HasWildcards(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
                 tables.Filter(5, this.schemaNamePattern, "SchemaName");
             }
-            if (StringHelper.Us(this.tableNamePattern, null) && this.tableNamePattern != null) {
+            if (StringHelper.HasWildcards(this.tableNamePattern, null) && this.tableNamePattern != null) {
                 tables.Filter(5, this.tableNamePattern, "TableName");
             }
 
@@ -533,17 +533,17 @@ namespace Twitter.Connector {
                 if (rows != null) {
                     foreach (ExecutionContext2 row in rows) {
                         ExecutionContext2 col = MetadataRows.NewRow();
-                        col.eP("Id", row.LL(StringHelper.Ry(key) ? "Id" : key));
+                        col.eP("Id", row.LL(StringHelper.IsNullOrEmpty(key) ? "Id" : key));
                         col.eP("Batch", batch);
                         col.eP("Operation", operation);
                         // Message is set only for failed rows that have an error text. Code 404
                         // with text "Not found" gives "404:Not found". A text with no code gives
                         // just "FAILED".
-                        if (!StringHelper.PL(row.LL("Success"), false)) {
+                        if (!StringHelper.ParseBoolean(row.LL("Success"), false)) {
                             string errstr = row.LL("ErrorMessage");
                             string errcode = row.LL("ErrorStatusCode");
-                            if (!StringHelper.Ry(errstr)) {
-                                string msg = StringHelper.Ry(errcode) ? "FAILED" : errcode + ":" + errstr;
+                            if (!StringHelper.IsNullOrEmpty(errstr)) {
+                                string msg = StringHelper.IsNullOrEmpty(errcode) ? "FAILED" : errcode + ":" + errstr;
                                 col.eP("Message", msg);
                             }
                         }
@@ -567,7 +567,7 @@ namespace Twitter.Connector {
                         int errorCode = meta.q("ErrorStatusCode", null);
                         int errorMessage = meta.q("ErrorMessage", null);
                         // -1 marks a missing key column, and in that case no Id is written.
-                        int id = StringHelper.Ry(key) ? -1 : meta.q(key, null);
+                        int id = StringHelper.IsNullOrEmpty(key) ? -1 : meta.q(key, null);
                         while (reader.Next()) {
                             ExecutionContext2 col = MetadataRows.NewRow();
                             if (id > -1) {
@@ -578,8 +578,8 @@ namespace Twitter.Connector {
                             if (!(bool)reader.GetValue(success, 3)) {
                                 string errstr = (string)reader.GetValue(errorMessage, 16);
                                 string errcode = (string)reader.GetValue(errorCode, 16);
-                                if (!StringHelper.Ry(errstr)) {
-                                    string msg = StringHelper.Ry(errcode) ? "FAILED" : errcode + ":" + errstr;
+                                if (!StringHelper.IsNullOrEmpty(errstr)) {
+                                    string msg = StringHelper.IsNullOrEmpty(errcode) ? "FAILED" : errcode + ":" + errstr;
                                     col.eP("Message", msg);
                                 }
                             }
@@ -604,10 +604,10 @@ namespace Twitter.Connector {
             IndexList indexes = null;
             indexes = this.connection.Indexes(catalog, scname, tbname);
 
-            if (StringHelper.Us(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
+            if (StringHelper.HasWildcards(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
                 indexes.Filter(5, this.schemaNamePattern, "SchemaName");
             }
-            if (StringHelper.Us(this.tableNamePattern, null) && this.tableNamePattern != null) {
+            if (StringHelper.HasWildcards(this.tableNamePattern, null) && this.tableNamePattern != null) {
                 indexes.Filter(5, this.tableNamePattern, "TableName");
             }
 
@@ -639,10 +639,10 @@ namespace Twitter.Connector {
             TableList views = null;
             views = this.connection.Views(catalog, scname, tbname); 
 
-            if (StringHelper.Us(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
+            if (StringHelper.HasWildcards(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
                 views.Filter(5, this.schemaNamePattern, "SchemaName");
             }
-            if (StringHelper.Us(this.tableNamePattern, null) && this.tableNamePattern != null) {
+            if (StringHelper.HasWildcards(this.tableNamePattern, null) && this.tableNamePattern != null) {
                 views.Filter(5, this.tableNamePattern, "TableName");
             }
 
@@ -675,10 +675,10 @@ namespace Twitter.Connector {
             TableList views = null;
             views = this.connection.TablesAndViews(catalog, scname, tbname, false);
 
-            if (StringHelper.Us(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
+            if (StringHelper.HasWildcards(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
                 views.Filter(5, this.schemaNamePattern, "SchemaName");
             }
-            if (StringHelper.Us(this.tableNamePattern, null) && this.tableNamePattern != null) {
+            if (StringHelper.HasWildcards(this.tableNamePattern, null) && this.tableNamePattern != null) {
                 views.Filter(5, this.tableNamePattern, "TableName");
             }
 
@@ -701,7 +701,7 @@ namespace Twitter.Connector {
                 // A row fills the custom table columns only when its type is TABLE, and fills the
                 // custom view columns only otherwise. The other group gets nulls, so the position
                 // of every value stays fixed.
-                var isTable = StringHelper.PB("TABLE", info.GetTableType());
+                var isTable = StringHelper.EqualsIgnoreCase("TABLE", info.GetTableType());
                 if (customTables != null) {
                     foreach (CustomColumnMapping map in customTables) {
                         col.Add(isTable ? info.GetExtraInfo(map.ExtraInfoKey) : GetExtraInfoByName(info, customViews, map));
@@ -787,13 +787,13 @@ namespace Twitter.Connector {
                     this.connection.WriteLog(ErrorFormatter.r(e), 1);
                 }
             }
-            if (StringHelper.Us(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
+            if (StringHelper.HasWildcards(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
                 cols.J(5, this.schemaNamePattern, "SchemaName");
             }
-            if (StringHelper.Us(this.tableNamePattern, null) && this.tableNamePattern != null) {
+            if (StringHelper.HasWildcards(this.tableNamePattern, null) && this.tableNamePattern != null) {
                 cols.J(5, this.tableNamePattern, "TableName");
             }
-            if (StringHelper.Us(this.columnNamePattern, null) && this.columnNamePattern != null) {
+            if (StringHelper.HasWildcards(this.columnNamePattern, null) && this.columnNamePattern != null) {
                 cols.J(5, this.columnNamePattern, "ColumnName");
             }
 
@@ -808,7 +808,7 @@ namespace Twitter.Connector {
                 ColumnInfo col2 = cols.N(index);
 
                 // filter check, columns
-                var isPsuedoColumn = StringHelper.PL(col2.GetExtraInfo("IsPseudoColumn"), false);
+                var isPsuedoColumn = StringHelper.ParseBoolean(col2.GetExtraInfo("IsPseudoColumn"), false);
                 // With IsPseudoColumn requested, only pseudo columns are returned. Otherwise
                 // pseudo columns are hidden unless PseudoColumns names them for this table.
                 if (isUnMapped) {
@@ -825,7 +825,7 @@ namespace Twitter.Connector {
                 if (keyType == 3 && !cols.Li(index)) {
                     continue;
                 }
-                if (colname != null && !StringHelper.PB(colname, cols.B(index))) {
+                if (colname != null && !StringHelper.EqualsIgnoreCase(colname, cols.B(index))) {
                     continue;
                 }
                 col.eP("CatalogName", col2.GetCatalogName());
@@ -840,7 +840,7 @@ namespace Twitter.Connector {
                 }
                 // The data type extension's name wins. The generic type name is only used when the
                 // extension is absent or returns nothing.
-                if (StringHelper.Ry(datatypename)) {
+                if (StringHelper.IsNullOrEmpty(datatypename)) {
                     datatypename = DataTypeNames.Of(datatype);
                 }
                 col.eP("DataTypeName", datatypename);
@@ -864,7 +864,7 @@ namespace Twitter.Connector {
                 if (col2.GetIsKey()) {
                     col.eP("PrimaryKeyName", col2.GetExtraInfo("PrimaryKeyName"));
                 }
-                var isArray = StringHelper.PL(col2.GetExtraInfo("IsArray"), false);
+                var isArray = StringHelper.ParseBoolean(col2.GetExtraInfo("IsArray"), false);
                 col.eP("IsArray", isArray ? "true" : "false");
                 col.eP("IsPseudoColumn", isPsuedoColumn ? "true" : "false");
                 if (col2.GetPrecision() > -1) {
@@ -942,7 +942,7 @@ namespace Twitter.Connector {
                 row.eP("IsForeignKey", "false");
 
                 var pkName = col.GetExtraInfo("PrimaryKeyName");
-                if (!StringHelper.Ry(pkName)) {
+                if (!StringHelper.IsNullOrEmpty(pkName)) {
                     row.eP("PrimaryKeyName", pkName);
                 }
 
@@ -1017,13 +1017,13 @@ namespace Twitter.Connector {
         private IResultSink<ExecutionContext2> GetProcedureRows(string catalog, string scname, string spname, string ptype) {
             IResultSink<ExecutionContext2> rows = null;
             ProcedureList procs = this.connection.Procedures(catalog, scname, spname, false);
-            if (StringHelper.Us(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
+            if (StringHelper.HasWildcards(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
                 procs.Filter(5, this.schemaNamePattern, "SchemaName");
             }
-            if (StringHelper.Us(this.procedureNamePattern, null) && this.procedureNamePattern != null) {
+            if (StringHelper.HasWildcards(this.procedureNamePattern, null) && this.procedureNamePattern != null) {
                 procs.Filter(5, this.procedureNamePattern, "ProcedureName");
             }
-            if (!StringHelper.Ry(ptype)) {
+            if (!StringHelper.IsNullOrEmpty(ptype)) {
                 procs.Filter(5, ptype, "ProcedureType");
             }
             rows = new IResultSink<ExecutionContext2>();
@@ -1046,16 +1046,16 @@ namespace Twitter.Connector {
         /// </summary>
         private IResultSink<ExecutionContext2> GetProcedureParameterRows(string catalog, string scname, string spname, string pname) {
             ProcedureParameterList aprams = this.connection.ProcedureParameters(catalog, scname, spname);
-            if (StringHelper.Us(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
+            if (StringHelper.HasWildcards(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
                 aprams.Filter(5, this.schemaNamePattern, "SchemaName");
             }
-            if (StringHelper.Us(this.procedureNamePattern, null) && this.procedureNamePattern != null) {
+            if (StringHelper.HasWildcards(this.procedureNamePattern, null) && this.procedureNamePattern != null) {
                 aprams.Filter(5, this.procedureNamePattern, "ProcedureName");
             }
-            if (StringHelper.Us(this.columnNamePattern, null) && this.columnNamePattern != null) {
+            if (StringHelper.HasWildcards(this.columnNamePattern, null) && this.columnNamePattern != null) {
                 aprams.Filter(5, this.columnNamePattern, "ColumnName");
             }
-            if (!StringHelper.Ry(pname)) {
+            if (!StringHelper.IsNullOrEmpty(pname)) {
                 aprams.Filter(5, pname, "ColumnName");
             }
             IResultSink<ExecutionContext2> rows = new IResultSink<ExecutionContext2>();
@@ -1074,7 +1074,7 @@ namespace Twitter.Connector {
                 col.eP("NumbericScale", "" + row.GetScale());
                 col.eP("IsNullable", "" + row.GetIsNullable());
                 col.eP("IsRequired", "" + row.GetIsRequired());
-                var isArray = StringHelper.PL(row.GetExtraInfo("IsArray"), false);
+                var isArray = StringHelper.ParseBoolean(row.GetExtraInfo("IsArray"), false);
                 col.eP("IsArray", isArray ? "true" : "false");
                 col.eP("Description", row.GetDescription());
                 col.eP("Ordinal", "" + row.GetOrdinal());
@@ -1121,7 +1121,7 @@ namespace Twitter.Connector {
             IResultSink<ExecutionContext2> rows = new IResultSink<ExecutionContext2>();
 
             SqlReplicateStatement parsed = null;
-            if (!StringHelper.Ry(query)) {
+            if (!StringHelper.IsNullOrEmpty(query)) {
                 SqlParser parser = EvdeFen.Sql.SqlParser.Parse(query);
                 parsed = parser.GetReplicate();
             }
@@ -1613,11 +1613,11 @@ namespace Twitter.Connector {
 
             /// <summary>
             /// Two mappings count as duplicates when their output names match under
-            /// StringHelper.PB. Extra-info keys are not compared.
+            /// StringHelper.EqualsIgnoreCase. Extra-info keys are not compared.
             /// </summary>
             public bool IsSameName(MetadataDataAccess.CustomColumnMapping t) {
                 bool ret;
-                var eq = StringHelper.PB(OutputName, t.OutputName);    
+                var eq = StringHelper.EqualsIgnoreCase(OutputName, t.OutputName);    
                 if (eq) {
                     ret = true;
                 } else {
@@ -1652,11 +1652,11 @@ namespace Twitter.Connector {
                         if (!strtk.EOF()) {
                             throw new ConnectorException("ParseReference", MessageFormatter2.V("CustomizedSysTableOrViewColumns value is invalid.", new object[0]));
                         }
-                        if (!(StringHelper.Ry(tb1) || StringHelper.Ry(tb2))) {
+                        if (!(StringHelper.IsNullOrEmpty(tb1) || StringHelper.IsNullOrEmpty(tb2))) {
                             ret.Add(new CustomColumnMapping(tb1, tb2));
                         }
                     } catch (Exception e) {
-                        throw new ConnectorException(VI.BVr("", 22268), StringHelper.KL(e), e);
+                        throw new ConnectorException(VI.BVr("", 22268), StringHelper.GetMessage(e), e);
                     }
                 }
             }
@@ -1698,7 +1698,7 @@ namespace Twitter.Connector {
                 }
                 bool matches = false;
                 if (StringHelper2.V(op, "LIKE")) {
-                    matches = LikePattern.Matches(cell, StringHelper.RS(value));
+                    matches = LikePattern.Matches(cell, StringHelper.ToLikePattern(value));
                 } else if (op.Equals("=")) {
                     matches = StringHelper2.V(cell, value);
                 }
@@ -1907,11 +1907,11 @@ namespace Twitter.Connector {
         /// same rule.
         /// </summary>
         private static string FormatStringFunctions(string functions) {
-            if (StringHelper.Ry(functions)) {
+            if (StringHelper.IsNullOrEmpty(functions)) {
                 return "ASCII,CHAR,CONCAT,LEFT,LTRIM,REPLACE,RIGHT,RTRIM,SOUNDEX,SPACE,SUBSTRING";
             }
             var ret = new TextBuilder();
-            foreach (string function in StringHelper.es(functions, ',')) {
+            foreach (string function in StringHelper.Split(functions, ',')) {
                 if (ret.q() > 0) {
                     ret.Ft(",");
                 }
@@ -1921,11 +1921,11 @@ namespace Twitter.Connector {
         }
 
         private static string FormatNumericFunctions(string functions) {
-            if (StringHelper.Ry(functions)) {
+            if (StringHelper.IsNullOrEmpty(functions)) {
                 return "ABS,ACOS,ASIN,ATAN,CEILING,COS,COT,DEGREES,EXP,FLOOR,LOG,LOG10,PI,POWER,RADIANS,RAND,ROUND,SIGN,SIN,SQRT,TAN";
             }
             var ret = new TextBuilder();
-            foreach (string function in StringHelper.es(functions, ',')) {
+            foreach (string function in StringHelper.Split(functions, ',')) {
                 if (ret.q() > 0) {
                     ret.Ft(",");
                 }
@@ -1935,11 +1935,11 @@ namespace Twitter.Connector {
         }
 
         private static string FormatTimeDateFunctions(string functions) {
-            if (StringHelper.Ry(functions)) {
+            if (StringHelper.IsNullOrEmpty(functions)) {
                 return "CURRENT_DATE,CURRENT_TIMESTAMP,MONTH,YEAR";
             }
             var ret = new TextBuilder();
-            foreach (string function in StringHelper.es(functions, ',')) {
+            foreach (string function in StringHelper.Split(functions, ',')) {
                 if (ret.q() > 0) {
                     ret.Ft(",");
                 }
@@ -1978,17 +1978,17 @@ namespace Twitter.Connector {
         /// </summary>
         private static string GetIsUpdateable(TableInfo Info, string ttype) {
             bool utype;
-            if ((StringHelper.Ry(ttype))) {
+            if ((StringHelper.IsNullOrEmpty(ttype))) {
                 ttype = Info.GetTableType();
             }
 
-            if ((StringHelper.PB("VIEW", ttype))) {
+            if ((StringHelper.EqualsIgnoreCase("VIEW", ttype))) {
                 utype = false;
             } else {
                 utype = true;
             }
 
-            var Utype = (StringHelper.PL(Info.GetExtraInfo("IsUpdateable"), utype)) ? "true" : "false";
+            var Utype = (StringHelper.ParseBoolean(Info.GetExtraInfo("IsUpdateable"), utype)) ? "true" : "false";
 
             return Utype;
         }

@@ -109,8 +109,8 @@ namespace Twitter.Connector
             bool isKey, bool isNullable, string hidden, string description, string reference, string defaultValue, bool isReadonly,
             SharePointProvider.RequestParameters extra, bool isAutoIncrement)
         {
-            return new ColumnInfo(ordinal, null, catalog, schema, table, table, name, name, DataType(typeName), StringHelper.Pm(size, 0), 0, 0, typeName,
-                false, false, StringHelper.PL(hidden, false), isNullable, isReadonly, isKey, isAutoIncrement, description, reference, extra);
+            return new ColumnInfo(ordinal, null, catalog, schema, table, table, name, name, DataType(typeName), StringHelper.ToInt(size, 0), 0, 0, typeName,
+                false, false, StringHelper.ParseBoolean(hidden, false), isNullable, isReadonly, isKey, isAutoIncrement, description, reference, extra);
         }
 
         public static ColumnInfo ColumnWithExtraInfo(string catalog, string schema, string table, string name, string size, int ordinal, string typeName,
@@ -127,7 +127,7 @@ namespace Twitter.Connector
         public static IResultSink<string[]> PseudoColumnPairs(string setting, string table)
         {
             IResultSink<string[]> pairs = new IResultSink<string[]>();
-            if (StringHelper.Ry(setting))
+            if (StringHelper.IsNullOrEmpty(setting))
                 return pairs;
             foreach (string item in setting.Split(','))
             {
@@ -136,7 +136,7 @@ namespace Twitter.Connector
                     continue;
                 string t = item.Substring(0, eq).Trim();
                 string c = item.Substring(eq + 1).Trim();
-                if (t == "*" || StringHelper.PB(t, table))
+                if (t == "*" || StringHelper.EqualsIgnoreCase(t, table))
                     pairs.Add(new string[] { t, c });
             }
             return pairs;
@@ -145,7 +145,7 @@ namespace Twitter.Connector
         public static bool IsPseudoColumn(IResultSink<string[]> pairs, string column)
         {
             foreach (string[] pair in pairs)
-                if (pair[1] == "*" || StringHelper.PB(pair[1], column))
+                if (pair[1] == "*" || StringHelper.EqualsIgnoreCase(pair[1], column))
                     return true;
             return false;
         }
@@ -186,7 +186,7 @@ namespace Twitter.Connector
 
         public void Filter(int matchType, string pattern, string field)
         {
-            items.RemoveAll(item => matchType == 5 ? !LikePattern.Matches(Field(item, field), pattern) : !StringHelper.PB(Field(item, field), pattern));
+            items.RemoveAll(item => matchType == 5 ? !LikePattern.Matches(Field(item, field), pattern) : !StringHelper.EqualsIgnoreCase(Field(item, field), pattern));
         }
 
         public int Count() { return items.Count; }
@@ -400,7 +400,7 @@ namespace Twitter.Connector
         {
             lock (queries)
             {
-                return queries.FindAll(q => (StringHelper.Ry(connectionId) || q.ConnectionId == connectionId) && (StringHelper.Ry(queryId) || q.Id == queryId)).ToArray();
+                return queries.FindAll(q => (StringHelper.IsNullOrEmpty(connectionId) || q.ConnectionId == connectionId) && (StringHelper.IsNullOrEmpty(queryId) || q.Id == queryId)).ToArray();
             }
         }
     }
@@ -547,8 +547,8 @@ namespace Twitter.Connector
         public TableList Tables(string catalog, string schema, string table, string[] types, TableListOptions options)
         {
             TableList tables = new TableList(new TableInfo[0]);
-            if (types == null || Array.Exists(types, t => StringHelper.PB(t, "TABLE"))) tables.Add(GetTables(catalog, schema, table));
-            if (types == null || Array.Exists(types, t => StringHelper.PB(t, "VIEW"))) tables.Add(GetViews(catalog, schema, table));
+            if (types == null || Array.Exists(types, t => StringHelper.EqualsIgnoreCase(t, "TABLE"))) tables.Add(GetTables(catalog, schema, table));
+            if (types == null || Array.Exists(types, t => StringHelper.EqualsIgnoreCase(t, "VIEW"))) tables.Add(GetViews(catalog, schema, table));
             if (!options.IncludeHidden) tables.RemoveHidden();
             if (options.SortTables) tables.Sort();
             return tables;
@@ -578,7 +578,7 @@ namespace Twitter.Connector
         /// <summary>The columns of a table, or of every table when no table is named.</summary>
         private ColumnInfo[] AllColumns(string catalog, string schema, string table)
         {
-            if (!StringHelper.Ry(table))
+            if (!StringHelper.IsNullOrEmpty(table))
                 return GetColumns(catalog, schema, table);
             List<ColumnInfo> columns = new List<ColumnInfo>();
             foreach (TableInfo t in GetTables(catalog, schema, null))

@@ -59,13 +59,13 @@ namespace Twitter.Connector
                     Exchange(connector, context, verifier);
                     return;
                 }
-                if (StringHelper.Ry(connector.Callback()))
+                if (StringHelper.IsNullOrEmpty(connector.Callback()))
                 {
                     f(settings, context, sign);
                     return;
                 }
-                connector.Source(StringHelper.Pn(context.WQ("authkey"), context.WQ("secret_key")));
-                Exchange(connector, context, StringHelper.Pn(context.WQ("verifier"), context.WQ("oauth_verifier")));
+                connector.Source(StringHelper.IfEmpty(context.WQ("authkey"), context.WQ("secret_key")));
+                Exchange(connector, context, StringHelper.IfEmpty(context.WQ("verifier"), context.WQ("oauth_verifier")));
             }
             finally
             {
@@ -83,7 +83,7 @@ namespace Twitter.Connector
             TwitterConnector connector = (TwitterConnector)settings;
             connector.Callback("");
             connector.Source("");
-            connector.ExtraParameters().E("oauth_callback", StringHelper.Pn(connector.Location(), "oob"));
+            connector.ExtraParameters().E("oauth_callback", StringHelper.IfEmpty(connector.Location(), "oob"));
             string response = Post(connector, context, RequestTokenUrl, new ItemBag());
             connector.ExtraParameters().Remove("oauth_callback");
             ReadTokens(connector, response);
@@ -92,7 +92,7 @@ namespace Twitter.Connector
 
         private static void Exchange(TwitterConnector connector, IOperationContext context, string verifier)
         {
-            if (!StringHelper.Ry(verifier))
+            if (!StringHelper.IsNullOrEmpty(verifier))
                 connector.ExtraParameters().E("oauth_verifier", verifier);
             string response = Post(connector, context, AccessTokenUrl, new ItemBag());
             connector.ExtraParameters().Remove("oauth_verifier");
@@ -112,18 +112,18 @@ namespace Twitter.Connector
                 listener.Prefixes.Add(callback.GetLeftPart(UriPartial.Path).TrimEnd('/') + "/");
                 listener.Start();
                 string command = context.WQ("launch_browser_cmd");
-                if (StringHelper.Ry(command))
+                if (StringHelper.IsNullOrEmpty(command))
                     Process.Start(url);
                 else
                     Process.Start(command, url);
                 HttpListenerContext request = listener.GetContext();
                 string verifier = request.Request.QueryString["oauth_verifier"];
-                string message = StringHelper.Ry(verifier) ? connector.FailureMessage() : connector.SuccessMessage();
+                string message = StringHelper.IsNullOrEmpty(verifier) ? connector.FailureMessage() : connector.SuccessMessage();
                 byte[] page = Encoding.UTF8.GetBytes("<html><body>" + WebUtility.HtmlEncode(message) + "</body></html>");
                 request.Response.ContentType = "text/html; charset=utf-8";
                 request.Response.OutputStream.Write(page, 0, page.Length);
                 request.Response.Close();
-                if (StringHelper.Ry(verifier))
+                if (StringHelper.IsNullOrEmpty(verifier))
                     throw new ConnectorException("401", message);
                 return verifier;
             }
@@ -135,7 +135,7 @@ namespace Twitter.Connector
             string basic = Convert.ToBase64String(Encoding.UTF8.GetBytes(
                 TwitterConnectorBase.UrlEncode(context.WQ("oauth_client_id")) + ":" + TwitterConnectorBase.UrlEncode(context.WQ("oauth_client_secret"))));
             ExecutionContext2 settings = context.WA();
-            StringHelper.gI(context.Wu(), settings, true);
+            StringHelper.CopyValues(context.Wu(), settings, true);
             settings.eP("authorization", "Basic " + basic);
             RequestInfo info = new RequestInfo(settings);
             RequestBuilder builder = new RequestBuilder(info);
@@ -157,7 +157,7 @@ namespace Twitter.Connector
         private static string Post(TwitterConnector connector, IOperationContext context, string url, ItemBag parameters)
         {
             ExecutionContext2 settings = context.WA();
-            StringHelper.gI(context.Wu(), settings, true);
+            StringHelper.CopyValues(context.Wu(), settings, true);
             RequestInfo info = new RequestInfo(settings);
             RequestBuilder builder = new RequestBuilder(info);
             try
@@ -183,7 +183,7 @@ namespace Twitter.Connector
                 if (key == "oauth_token") connector.Callback(value);
                 else if (key == "oauth_token_secret") connector.Source(value);
             }
-            if (StringHelper.Ry(connector.Callback()))
+            if (StringHelper.IsNullOrEmpty(connector.Callback()))
             {
                 connector.Status(response);
                 throw new ConnectorException("401", "No OAuth token in the response of the service.");

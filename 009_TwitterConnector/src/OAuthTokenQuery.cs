@@ -13,12 +13,12 @@ namespace Twitter.Connector {
     public void Execute(IOperationContext context) {
       this.Context = context;
       this.Request = context.WA();
-      StringHelper.gI(context.Wu(), this.Request, false);
+      StringHelper.CopyValues(context.Wu(), this.Request, false);
       ConnectionHelper.ApplyConnectionSettings(context, this.Request);
 
       //normalize the callback url
-      if (!(StringHelper.Ry(this.Request.LL("callbackurl")) || "https://oauth.evdefen.com/oauth/".Equals(this.Request.LL("callbackurl"))
-        || StringHelper.Ry(this.Request.LL("state")) || this.Request.LL("callbackurl").IndexOf('?') != -1)) {
+      if (!(StringHelper.IsNullOrEmpty(this.Request.LL("callbackurl")) || "https://oauth.evdefen.com/oauth/".Equals(this.Request.LL("callbackurl"))
+        || StringHelper.IsNullOrEmpty(this.Request.LL("state")) || this.Request.LL("callbackurl").IndexOf('?') != -1)) {
         String curl = this.Request.LL("callbackurl");
         if (!curl.EndsWith("/"))
           curl += "/";
@@ -27,7 +27,7 @@ namespace Twitter.Connector {
       }
 
       //if it already has a token, skip the auth provider and assume it knows what it's doing
-      if (!StringHelper.Ry(this.Request.LL("token"))) {
+      if (!StringHelper.IsNullOrEmpty(this.Request.LL("token"))) {
         context.yL("secret_key", this.Request.LL("secret_key"));
         context.yL("access_token", this.Request.LL("token"));
         context.Ws();

@@ -24,7 +24,7 @@ namespace Twitter.Connector
                 TableCommands.V(Context, sqlTable2);
             } catch (System.Exception e5) {
                 if (Logger != null) {
-                    Logger.Log(5, "", "Unable to drop the table '{0}' for backup. Error: {1}", sqlTable.GetFullName(), StringHelper.KL(e5));
+                    Logger.Log(5, "", "Unable to drop the table '{0}' for backup. Error: {1}", sqlTable.GetFullName(), StringHelper.GetMessage(e5));
                 }
             }
             try {
@@ -34,7 +34,7 @@ namespace Twitter.Connector
                 BackupState = BackedUpState;
             } catch (System.Exception e7) {
                 if (Logger != null) {
-                    Logger.Log(2, "", "Unable to rename the table '{0}' for backup. Error: {1}", sqlTable.GetFullName(), StringHelper.KL(e7));
+                    Logger.Log(2, "", "Unable to rename the table '{0}' for backup. Error: {1}", sqlTable.GetFullName(), StringHelper.GetMessage(e7));
                 }
                 throw;
             }
@@ -51,7 +51,7 @@ namespace Twitter.Connector
                 TableCommands.V(Context, sqlTable);
             } catch (System.Exception e3) {
                 if (Logger != null) {
-                    Logger.Log(5, "", "Unable to drop the table '{0}' for restoration. Error: {1}", sqlTable.GetFullName(), StringHelper.KL(e3));
+                    Logger.Log(5, "", "Unable to drop the table '{0}' for restoration. Error: {1}", sqlTable.GetFullName(), StringHelper.GetMessage(e3));
                 }
                 throw;
             }
@@ -62,7 +62,7 @@ namespace Twitter.Connector
                 BackupState = OriginalState;
             } catch (System.Exception e5) {
                 if (Logger != null) {
-                    Logger.Log(2, "", "Unable to rename the backup table back to the table '{0}' for restoration. Error: {1}", sqlTable.GetFullName(), StringHelper.KL(e5));
+                    Logger.Log(2, "", "Unable to rename the backup table back to the table '{0}' for restoration. Error: {1}", sqlTable.GetFullName(), StringHelper.GetMessage(e5));
                 }
                 throw;
             }

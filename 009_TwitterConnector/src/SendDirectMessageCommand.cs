@@ -28,7 +28,7 @@ internal class SendDirectMessageCommand: TwitterConnectorBase, ICommand
         {
         this.SendMessage(Connection.Wu());
       } catch(Exception ex) {
-      throw new ApiException(StringHelper.KL(ex));}
+      throw new ApiException(StringHelper.GetMessage(ex));}
 
       }
     /// <summary>
@@ -41,11 +41,11 @@ internal class SendDirectMessageCommand: TwitterConnectorBase, ICommand
       this.ConfigureAuthentication();
       string url = "https://api.twitter.com/1.1/direct_messages/events/new.json";
       ItemBag parameters = new ItemBag();
-      if(StringHelper.Ry(Connection.WQ("recipient_id")))
+      if(StringHelper.IsNullOrEmpty(Connection.WQ("recipient_id")))
         {
         throw ErrorMessages.CreateException("Direct Message Send","Either a recipient_id or recipient_screen_name must be specified when sending a direct message.", new object[0]);
         }
-      else if(!StringHelper.Ry(Connection.WQ("recipient_id")))
+      else if(!StringHelper.IsNullOrEmpty(Connection.WQ("recipient_id")))
         {
         parameters.E("user_id",Connection.WQ("recipient_id"));
         }
@@ -53,19 +53,19 @@ internal class SendDirectMessageCommand: TwitterConnectorBase, ICommand
       string mediaId = "";
       // A file path is uploaded first and its returned id is used. MediaId is read only when no
       // file path is given.
-      if(!StringHelper.Ry(Connection.WQ("MediaFilePath")))
+      if(!StringHelper.IsNullOrEmpty(Connection.WQ("MediaFilePath")))
         {
         ExecutionContext2[] uploads = Connection.Ie(new MediaUploadEndpoint(),Connection.Wu(),null);
-        if(!StringHelper.Ry(uploads[0].LL("MediaId")))
+        if(!StringHelper.IsNullOrEmpty(uploads[0].LL("MediaId")))
           {
           mediaId = uploads[0].LL("MediaId");
           }
         }
-      else if(!StringHelper.Ry(Connection.WQ("MediaId")))
+      else if(!StringHelper.IsNullOrEmpty(Connection.WQ("MediaId")))
         {
         mediaId = Connection.WQ("MediaId");
         }
-      if(!StringHelper.Ry(mediaId))
+      if(!StringHelper.IsNullOrEmpty(mediaId))
         {
         parameters.E("media_id",mediaId);
         }
@@ -86,7 +86,7 @@ internal class SendDirectMessageCommand: TwitterConnectorBase, ICommand
       path += "/message_create";
       json.J(path + "/target/recipient_id","\"" + parameters.q("user_id") + "\"");
       json.J(path + "/message_data/text","\"" + EscapeJson(parameters.q("text") as string) + "\"");
-      if(!StringHelper.Ry((string)parameters.q("media_id")))
+      if(!StringHelper.IsNullOrEmpty((string)parameters.q("media_id")))
         {
         path += "/message_data/attachment";
         json.J(path + "/type",   "\"media\"");

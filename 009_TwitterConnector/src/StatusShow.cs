@@ -16,7 +16,7 @@ namespace Twitter.Connector {
       catch (Exception ex) {
                 // Any failure, including a missing id, surfaces as an ApiException built from the
                 // caught exception.
-                throw new ApiException(StringHelper.KL(ex));
+                throw new ApiException(StringHelper.GetMessage(ex));
       }
     }
 

@@ -14,7 +14,7 @@ namespace Twitter.Connector {
         this.UpdateStatus(this.Connection.Wu());
       }
       catch (Exception ex) {
-                throw new ApiException(StringHelper.KL(ex));
+                throw new ApiException(StringHelper.GetMessage(ex));
       }
     }
 
@@ -80,7 +80,7 @@ namespace Twitter.Connector {
                         for (int i = 1; i <= dataArray[0].LF("MediaId"); i++)
                         {
                                 //If we are on our second or greater iteration add a comma for the delimiter
-                                if (!StringHelper.Ry(media_ids))
+                                if (!StringHelper.IsNullOrEmpty(media_ids))
                                 {
                                         // A comma goes in only once media_ids already holds text,
                                         // so there is never a leading comma.
@@ -107,7 +107,7 @@ namespace Twitter.Connector {
                                         {
                                                 string mediaStr = this.Connection.yW("MediaId", i);
                                                 //If we are on our second or greater iteration add a comma for the delimiter
-                                                if (!StringHelper.Ry(media_ids))
+                                                if (!StringHelper.IsNullOrEmpty(media_ids))
                                                 {
                                                         media_ids += ",";
                                                 }

@@ -77,7 +77,7 @@ namespace Twitter.Connector
 
         public void Log(int verbosity, string message)
         {
-            if (StringHelper.Ry(file))
+            if (StringHelper.IsNullOrEmpty(file))
                 return;
             lock (typeof(Logger))
                 File.AppendAllText(file, DateTime.Now.ToString("s") + " [" + verbosity + "] " + message + Environment.NewLine);

@@ -10,19 +10,17 @@ namespace Twitter.Connector
     /// </summary>
     internal static class StringHelper
     {
-        public static bool Ry(string s) { return string.IsNullOrEmpty(s); }
-
         /// <summary>A name as the connection keeps its properties: lower case.</summary>
-        public static string Rp(string s) { return s == null ? null : s.ToLowerInvariant(); }
+        public static string ToLower(string s) { return s == null ? null : s.ToLowerInvariant(); }
 
         /// <summary>The LIKE pattern of a filter value, as LikePattern matches it.</summary>
-        public static string RS(string s) { return s; }
+        public static string ToLikePattern(string s) { return s; }
 
         /// <summary>
         /// Whether a LIKE pattern needs matching (it holds an unescaped '%' or '_'); when it does
         /// not, the builder (when given) gets the pattern's plain text.
         /// </summary>
-        public static bool Us(string pattern, TextBuilder plain)
+        public static bool HasWildcards(string pattern, TextBuilder plain)
         {
             if (plain != null) plain.SetLength(0);
             if (pattern == null) return false;
@@ -40,13 +38,12 @@ namespace Twitter.Connector
         public static bool IsNull(string s) { return s == null; }
 
         /// <summary>Equal without regard to case; null equals only null.</summary>
-        public static bool PB(string a, string b) { return string.Equals(a, b, StringComparison.OrdinalIgnoreCase); }
-        public static bool EqualsIgnoreCase(string a, string b) { return PB(a, b); }
-        public static bool SameText(string a, string b) { return PB(a, b); }
-        public static bool PG(string a, string b) { return string.Equals(a, b, StringComparison.Ordinal); }
+        public static bool EqualsIgnoreCase(string a, string b) { return string.Equals(a, b, StringComparison.OrdinalIgnoreCase); }
+        public static bool SameText(string a, string b) { return EqualsIgnoreCase(a, b); }
+        public static bool EqualsOrdinal(string a, string b) { return string.Equals(a, b, StringComparison.Ordinal); }
 
         /// <summary>true/t/1/yes/on and false/f/0/no/off, any case; anything else gives the default.</summary>
-        public static bool PL(string s, bool def)
+        public static bool ParseBoolean(string s, bool def)
         {
             if (string.IsNullOrEmpty(s))
                 return def;
@@ -57,43 +54,38 @@ namespace Twitter.Connector
                 default: return def;
             }
         }
-        public static bool ParseBoolean(string s, bool def) { return PL(s, def); }
-        public static bool ToBool(string s, bool def) { return PL(s, def); }
-        public static bool GetBool(string s, bool def) { return PL(s, def); }
+        public static bool ToBool(string s, bool def) { return ParseBoolean(s, def); }
+        public static bool GetBool(string s, bool def) { return ParseBoolean(s, def); }
 
-        public static int Pm(string s, int def)
+        public static int ToInt(string s, int def)
         {
             int value;
             return s != null && int.TryParse(s.Trim(), NumberStyles.Integer, CultureInfo.InvariantCulture, out value) ? value : def;
         }
-        public static int ToInt(string s, int def) { return Pm(s, def); }
-        public static int ToInt(string s) { return Pm(s, 0); }
+        public static int ToInt(string s) { return ToInt(s, 0); }
 
-        public static long Px(string s, long def)
+        public static long ParseInt64(string s, long def)
         {
             long value;
             return s != null && long.TryParse(s.Trim(), NumberStyles.Integer, CultureInfo.InvariantCulture, out value) ? value : def;
         }
-        public static long ParseInt64(string s, long def) { return Px(s, def); }
-        public static long ToLong(string s, long def) { return Px(s, def); }
+        public static long ToLong(string s, long def) { return ParseInt64(s, def); }
 
         /// <summary>s, or def when s is empty.</summary>
-        public static string Pn(string s, string def) { return string.IsNullOrEmpty(s) ? def : s; }
+        public static string IfEmpty(string s, string def) { return string.IsNullOrEmpty(s) ? def : s; }
 
-        public static string Rc(bool b) { return b ? "True" : "False"; }
+        public static string FromBool(bool b) { return b ? "True" : "False"; }
 
         /// <summary>The message of an exception.</summary>
-        public static string KL(Exception ex) { return ex == null ? "" : ex.Message; }
-        public static string GetMessage(Exception ex) { return KL(ex); }
-        public static string GetErrDetail(Exception ex) { return KL(ex); }
+        public static string GetMessage(Exception ex) { return ex == null ? "" : ex.Message; }
+        public static string GetErrDetail(Exception ex) { return GetMessage(ex); }
 
         /// <summary>Splits at every occurrence of separator.</summary>
-        public static string[] et(string s, string separator)
+        public static string[] Split(string s, string separator)
         {
             return (s ?? "").Split(new string[] { separator }, StringSplitOptions.None);
         }
-        public static string[] Split(string s, string separator) { return et(s, separator); }
-        public static string[] es(string s, char separator) { return (s ?? "").Split(separator); }
+        public static string[] Split(string s, char separator) { return (s ?? "").Split(separator); }
 
         public static string Format(string format, string[] args)
         {
@@ -109,7 +101,7 @@ namespace Twitter.Connector
         public static string Clean(string s) { return (s ?? "").Trim(); }
 
         /// <summary>A list value "[a,b]" without its brackets; other values as they are.</summary>
-        public static string RT(string s)
+        public static string StripBrackets(string s)
         {
             if (s != null && s.Length >= 2 && s[0] == '[' && s[s.Length - 1] == ']')
                 return s.Substring(1, s.Length - 2);
@@ -117,24 +109,22 @@ namespace Twitter.Connector
         }
 
         /// <summary>URL-decodes a value.</summary>
-        public static string RW(string s) { return Uri.UnescapeDataString((s ?? "").Replace('+', ' ')); }
+        public static string UrlDecode(string s) { return Uri.UnescapeDataString((s ?? "").Replace('+', ' ')); }
 
         /// <summary>UTF-8 text to bytes and back.</summary>
-        public static byte[] KK(string s) { return Encoding.UTF8.GetBytes(s ?? ""); }
+        public static byte[] GetUtf8Bytes(string s) { return Encoding.UTF8.GetBytes(s ?? ""); }
         /// <summary>The bytes held by a blob.</summary>
-        public static byte[] V(BinaryBlob blob) { return blob.ToArray(); }
-        /// <summary>A number written as text, 0 when it is none.</summary>
-        public static int Ra(string s) { return Pm(s, 0); }
-        public static string KM(byte[] b) { return b == null ? null : Encoding.UTF8.GetString(b); }
+        public static byte[] GetBytes(BinaryBlob blob) { return blob.ToArray(); }
+        public static string FromUtf8(byte[] b) { return b == null ? null : Encoding.UTF8.GetString(b); }
 
         /// <summary>A token that differs from call to call.</summary>
-        public static string J() { return DateTime.UtcNow.Ticks.ToString(CultureInfo.InvariantCulture); }
+        public static string NewToken() { return DateTime.UtcNow.Ticks.ToString(CultureInfo.InvariantCulture); }
 
         /// <summary>
         /// Copies the values of source into target. With overwrite false, names that target holds
         /// already keep their values.
         /// </summary>
-        public static void gI(ExecutionContext2 source, ExecutionContext2 target, bool overwrite)
+        public static void CopyValues(ExecutionContext2 source, ExecutionContext2 target, bool overwrite)
         {
             foreach (string name in source.WZ())
             {
@@ -150,7 +140,7 @@ namespace Twitter.Connector
         /// Stores on a request where service errors stand in a response: the paths of the message
         /// and of the code, and the codes that mean the service is unavailable.
         /// </summary>
-        public static void A(ExecutionContext2 request, string[] messagePaths, string[] codePaths, string[] duplicateCodePaths, string[] unavailableCodes, string matchMode)
+        public static void SetErrorPaths(ExecutionContext2 request, string[] messagePaths, string[] codePaths, string[] duplicateCodePaths, string[] unavailableCodes, string matchMode)
         {
             foreach (string p in messagePaths) request.eP("errormessagepath#", p);
             foreach (string p in codePaths) request.eP("errorcodepath#", p);
@@ -166,7 +156,7 @@ namespace Twitter.Connector
     internal static class StringHelper2
     {
         /// <summary>The parts of s between the separators.</summary>
-        public static string[] E(string s, string separator) { return StringHelper.et(s, separator); }
+        public static string[] E(string s, string separator) { return StringHelper.Split(s, separator); }
         /// <summary>The text of a builder from start on.</summary>
         public static string X(TextBuilder s, int start) { return X(s.ToString(), start); }
 
@@ -236,7 +226,7 @@ namespace Twitter.Connector
         {
         }
 
-        public ApiException(Exception inner) : base("", StringHelper.KL(inner))
+        public ApiException(Exception inner) : base("", StringHelper.GetMessage(inner))
         {
         }
     }
@@ -277,12 +267,12 @@ namespace Twitter.Connector
 
         public static string GetExceptionMessage(Exception ex)
         {
-            return StringHelper.KL(ex);
+            return StringHelper.GetMessage(ex);
         }
 
         public static string r(Exception ex)
         {
-            return StringHelper.KL(ex);
+            return StringHelper.GetMessage(ex);
         }
     }
 }

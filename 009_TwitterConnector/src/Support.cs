@@ -261,7 +261,7 @@ namespace Twitter.Connector
         /// <summary>A property as a boolean, def when it is empty.</summary>
         public bool bx(string name, bool def)
         {
-            return StringHelper.PL(GetConnectionProperty(name), def);
+            return StringHelper.ParseBoolean(GetConnectionProperty(name), def);
         }
 
         public IStateStore oo()

@@ -22,7 +22,7 @@ namespace Twitter.Connector
                 string tempTable = request.bhl;
                 // An empty or missing name falls back to a fixed suffix, giving for table "Tweets"
                 // the staging table "Tweets_cdata_temporary_table".
-                if (StringHelper.Ry(tempTable))
+                if (StringHelper.IsNullOrEmpty(tempTable))
                     tempTable = "cdata_temporary_table";
                 SqlTable temporaryTable = new SqlTable(table.GetCatalog(), table.GetSchema(), table.GetName() + "_" + tempTable);
                 try {
@@ -76,14 +76,14 @@ namespace Twitter.Connector
                             } catch(System.Exception e2) {
                                 if (asd != null) {
                                     asd.Log(ProviderContext.aqx, "[Insert Temporary Table Mode] ", "Unable to delete the temporary table: {0}. Error: {1}",
-                                        temporaryTable.GetFullName('[', ']'), StringHelper.KL(e2));
+                                        temporaryTable.GetFullName('[', ']'), StringHelper.GetMessage(e2));
                                 }
                             }
                         }
                     }
                 } catch (System.Exception e) {
                     if (asd != null)
-                        asd.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "Unable to transfer rows. " + StringHelper.KL(e));
+                        asd.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "Unable to transfer rows. " + StringHelper.GetMessage(e));
                     throw;
                 }
             } finally {

@@ -33,7 +33,7 @@ namespace Twitter.Connector {
         this.GetTrends(this.Connection.Wu());
       }
       catch (Exception ex) {
-                throw new ApiException(StringHelper.KL(ex));
+                throw new ApiException(StringHelper.GetMessage(ex));
       }
     }
 
@@ -47,13 +47,13 @@ namespace Twitter.Connector {
                 RequestBuilder currentParser = new RequestBuilder(jsonFactory);
 
                 // A caller woeid skips the closest-location lookup and saves a request.
-                if (StringHelper.Ry(this.Connection.WQ("woeid"))) {//short circut if woeid exists
-                  if (!StringHelper.Ry(this.Connection.WQ("latitude"))) {
+                if (StringHelper.IsNullOrEmpty(this.Connection.WQ("woeid"))) {//short circut if woeid exists
+                  if (!StringHelper.IsNullOrEmpty(this.Connection.WQ("latitude"))) {
                     headers.E("lat", this.Connection.WQ("latitude"));
                       // Kept so each trend row can echo the location that was searched.
                       this.latitude = this.Connection.WQ("latitude");
                   }
-                  if (!StringHelper.Ry(this.Connection.WQ("longitude"))) {
+                  if (!StringHelper.IsNullOrEmpty(this.Connection.WQ("longitude"))) {
                     headers.E("long", this.Connection.WQ("longitude"));
                       this.longitude = this.Connection.WQ("longitude");
                   }
@@ -127,7 +127,7 @@ namespace Twitter.Connector {
         if (which == WHICH_WOEID)
         {
           // Only the first lookup row is used; later rows are ignored once woeid is set.
-          if (StringHelper.Ry(this.woeid)) {//If we have no woeid go close the closest column and get it from the closest table
+          if (StringHelper.IsNullOrEmpty(this.woeid)) {//If we have no woeid go close the closest column and get it from the closest table
             this.country = output.Wn().LL("country");
             this.countryCode = output.Wn().LL("countrycode");
             this.woeid = output.Wn().LL("woeid");

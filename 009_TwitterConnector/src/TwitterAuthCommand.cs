@@ -31,19 +31,19 @@ internal class TwitterAuthCommand : ICommand
     /// </summary>
     public void Execute(IOperationContext context) {
         TwitterConnector connector = new TwitterConnector(context);
-        if (!StringHelper.Ry(context.WQ("oauth_client_id")) && !StringHelper.Ry(context.WQ("oauth_client_secret")))
+        if (!StringHelper.IsNullOrEmpty(context.WQ("oauth_client_id")) && !StringHelper.IsNullOrEmpty(context.WQ("oauth_client_secret")))
         {
             // An empty authmode defaults to Web. The check is case-insensitive because of ToUpper.
-            String strVal = StringHelper.Pn(context.WQ("authmode"), "Web").ToUpper();
+            String strVal = StringHelper.IfEmpty(context.WQ("authmode"), "Web").ToUpper();
             if (strVal.Equals("APP") || strVal.Equals("WEB"))
             {
                 connector.SuccessMessage("Twitter Authorization Successful!");
                 connector.FailureMessage("Twitter Authorization Failed!");
-                if (!StringHelper.PL(context.WQ("use_app_only_authentication"), false))
+                if (!StringHelper.ParseBoolean(context.WQ("use_app_only_authentication"), false))
                 {
                     if (strVal.Equals("APP"))
                     {
-                        if (!StringHelper.Ry(context.WQ("callbackurl")))
+                        if (!StringHelper.IsNullOrEmpty(context.WQ("callbackurl")))
                         {
                             connector.Location(context.WQ("callbackurl"));
                         }
@@ -74,10 +74,10 @@ internal class TwitterAuthCommand : ICommand
                     }
                     else
                     {
-                        if (StringHelper.Ry(context.WQ("authtoken")))
+                        if (StringHelper.IsNullOrEmpty(context.WQ("authtoken")))
                         {
                             // Web mode without a token requires user and password.
-                            if (StringHelper.Ry(context.WQ("user")) && StringHelper.Ry(context.WQ("password")))
+                            if (StringHelper.IsNullOrEmpty(context.WQ("user")) && StringHelper.IsNullOrEmpty(context.WQ("password")))
                             {
                                 throw ErrorMessages.CreateException("Auth", "Either user/password or oauth access token/secret must be specified.", new Object[0]);
                             }
@@ -99,11 +99,11 @@ internal class TwitterAuthCommand : ICommand
                     OAuthFlow.q((OAuthSettings)connector, context, true, 0);
                 }
 
-                // Client-credentials tokens are passed through StringHelper.RW before they are
+                // Client-credentials tokens are passed through StringHelper.UrlDecode before they are
                 // returned.
                 if (connector.LastError().Equals("client_credentials"))
                 {
-                    context.yL("access_token", StringHelper.RW(connector.Callback()));
+                    context.yL("access_token", StringHelper.UrlDecode(connector.Callback()));
                 }
                 else
                 {

@@ -12,21 +12,21 @@ namespace Twitter.Connector{
       string accessToken = ConnectionHelper.GetAccessToken(this.Connection);
       string accessTokenSecret =  ConnectionHelper.GetAccessTokenSecret(this.Connection);
       bool useAppOnlyAuth = false;
-      if (!StringHelper.Ry(this.Connection.GetConnectionProperty("useapponlyauthentication"))){
-        useAppOnlyAuth = StringHelper.PL(this.Connection.GetConnectionProperty("useapponlyauthentication"), false);
+      if (!StringHelper.IsNullOrEmpty(this.Connection.GetConnectionProperty("useapponlyauthentication"))){
+        useAppOnlyAuth = StringHelper.ParseBoolean(this.Connection.GetConnectionProperty("useapponlyauthentication"), false);
       }
       // User auth needs both token and secret and is tested by reading the home timeline; any
       // failure is rewrapped with its message.
-      if (!StringHelper.Ry(accessToken) && !StringHelper.Ry(accessTokenSecret) && !useAppOnlyAuth) {
+      if (!StringHelper.IsNullOrEmpty(accessToken) && !StringHelper.IsNullOrEmpty(accessTokenSecret) && !useAppOnlyAuth) {
         try {
           this.Request.eP("user", ""); 
           this.Request.eP("password", "");
           ((ContextWrapper)context).IR((ICommand)new HomeTimelineHandler(), this.Request, (IRowReceiver)this);
         }
         catch (System.Exception ex) {
-          throw ErrorMessages.CreateException("Test Connection", "Could not authenticate to Twitter: {0}", new object[]{StringHelper.KL(ex)});
+          throw ErrorMessages.CreateException("Test Connection", "Could not authenticate to Twitter: {0}", new object[]{StringHelper.GetMessage(ex)});
         }
-      } else if(useAppOnlyAuth && !StringHelper.Ry(accessToken)) {
+      } else if(useAppOnlyAuth && !StringHelper.IsNullOrEmpty(accessToken)) {
         this.Request.eP("searchterms", "example");
         ((ContextWrapper)context).IR((ICommand)new SearchTweetsHandler(), this.Request, (IRowReceiver)this);
       } else {

@@ -68,7 +68,7 @@ namespace Twitter.Connector
 
     /// <summary>
     /// Checks a response that gave no rows for an error of the service, by the error paths stored
-    /// on the request (StringHelper.A). U is the error text, "" when there is none.
+    /// on the request (StringHelper.SetErrorPaths). U is the error text, "" when there is none.
     /// </summary>
     internal class HttpClientRequest
     {
@@ -91,7 +91,7 @@ namespace Twitter.Connector
 
         public string U()
         {
-            if (!json || StringHelper.Ry(content.Trim()))
+            if (!json || StringHelper.IsNullOrEmpty(content.Trim()))
                 return "";
             object root;
             try
@@ -106,10 +106,10 @@ namespace Twitter.Connector
             for (int i = 0; i < request.LF("errormessagepath"); i++)
             {
                 string message = JsonReader.ValueAt(root, request.eD("errormessagepath", i));
-                if (!StringHelper.Ry(message))
+                if (!StringHelper.IsNullOrEmpty(message))
                 {
                     string code = request.LF("errorcodepath") > i ? JsonReader.ValueAt(root, request.eD("errorcodepath", i)) : null;
-                    return StringHelper.Ry(code) ? message : message + " (" + code + ")";
+                    return StringHelper.IsNullOrEmpty(code) ? message : message + " (" + code + ")";
                 }
             }
             return "";
@@ -168,16 +168,16 @@ namespace Twitter.Connector
             HttpWebRequest request = (HttpWebRequest)WebRequest.Create(target);
             request.Method = method;
             request.UserAgent = "TwitterConnector";
-            int timeout = StringHelper.Pm(settings.LL("timeout"), 60);
+            int timeout = StringHelper.ToInt(settings.LL("timeout"), 60);
             request.Timeout = request.ReadWriteTimeout = timeout > 0 ? timeout * 1000 : System.Threading.Timeout.Infinite;
             ApplyProxy(request, settings);
             ApplyServerCertificate(request, settings);
 
-            if (!StringHelper.Ry(settings.LL("authorization")))
+            if (!StringHelper.IsNullOrEmpty(settings.LL("authorization")))
                 request.Headers["Authorization"] = settings.LL("authorization");
-            else if (StringHelper.PL(settings.LL("use_app_only_authentication"), false))
+            else if (StringHelper.ParseBoolean(settings.LL("use_app_only_authentication"), false))
                 request.Headers["Authorization"] = "Bearer " + Callback();
-            else if (!StringHelper.Ry(ConsumerKey()))
+            else if (!StringHelper.IsNullOrEmpty(ConsumerKey()))
                 request.Headers["Authorization"] = SignatureHeader(method, url, parameters, inQuery || body == null);
 
             byte[] payload = null;
@@ -207,7 +207,7 @@ namespace Twitter.Connector
             {
                 response = ex.Response as HttpWebResponse;
                 if (response == null)
-                    throw new ConnectorException("", StringHelper.KL(ex));
+                    throw new ConnectorException("", StringHelper.GetMessage(ex));
             }
             using (response)
             {
@@ -231,7 +231,7 @@ namespace Twitter.Connector
                     check.M(System.Text.Encoding.UTF8.GetBytes(text));
                     string error = check.U();
                     throw new ConnectorException(((int)response.StatusCode).ToString(CultureInfo.InvariantCulture),
-                        StringHelper.Ry(error) ? (int)response.StatusCode + " " + response.StatusDescription : error);
+                        StringHelper.IsNullOrEmpty(error) ? (int)response.StatusCode + " " + response.StatusDescription : error);
                 }
                 return text;
             }
@@ -282,8 +282,8 @@ namespace Twitter.Connector
         {
             ExecutionContext2 settings = new RecordAdapter();
             if (context != null)
-                StringHelper.gI(context.Wu(), settings, true);
-            StringHelper.gI(info.Record(), settings, true);
+                StringHelper.CopyValues(context.Wu(), settings, true);
+            StringHelper.CopyValues(info.Record(), settings, true);
             return settings;
         }
 
@@ -293,9 +293,9 @@ namespace Twitter.Connector
         /// </summary>
         internal string SignatureHeader(string method, string url, ItemBag parameters, bool signParameters)
         {
-            if (StringHelper.Ry(Nonce()))
+            if (StringHelper.IsNullOrEmpty(Nonce()))
                 Nonce(Guid.NewGuid().ToString("N"));
-            if (StringHelper.Ry(Timestamp()))
+            if (StringHelper.IsNullOrEmpty(Timestamp()))
                 Timestamp(((long)(DateTime.UtcNow - new DateTime(1970, 1, 1)).TotalSeconds).ToString(CultureInfo.InvariantCulture));
 
             SortedDictionary<string, string> oauth = new SortedDictionary<string, string>(StringComparer.Ordinal);
@@ -304,7 +304,7 @@ namespace Twitter.Connector
             oauth["oauth_signature_method"] = "HMAC-SHA1";
             oauth["oauth_timestamp"] = Timestamp();
             oauth["oauth_version"] = "1.0";
-            if (!StringHelper.Ry(Callback()))
+            if (!StringHelper.IsNullOrEmpty(Callback()))
                 oauth["oauth_token"] = Callback();
             foreach (string key in ExtraParameters().Keys)
                 if (key.StartsWith("oauth_"))
@@ -374,21 +374,21 @@ namespace Twitter.Connector
         /// <summary>proxy_server/proxy_port/proxy_user/proxy_password, or the system proxy with proxy_auto.</summary>
         private static void ApplyProxy(HttpWebRequest request, ExecutionContext2 settings)
         {
-            if (StringHelper.PL(settings.LL("proxy_auto"), false))
+            if (StringHelper.ParseBoolean(settings.LL("proxy_auto"), false))
             {
                 request.Proxy = WebRequest.GetSystemWebProxy();
                 return;
             }
             string server = settings.LL("proxy_server");
-            if (StringHelper.Ry(server))
+            if (StringHelper.IsNullOrEmpty(server))
             {
                 request.Proxy = null;
                 return;
             }
-            int port = StringHelper.Pm(settings.LL("proxy_port"), 80);
+            int port = StringHelper.ToInt(settings.LL("proxy_port"), 80);
             WebProxy proxy = new WebProxy(server, port);
             proxy.BypassProxyOnLocal = false;
-            if (!StringHelper.Ry(settings.LL("proxy_user")))
+            if (!StringHelper.IsNullOrEmpty(settings.LL("proxy_user")))
                 proxy.Credentials = new NetworkCredential(settings.LL("proxy_user"), settings.LL("proxy_password"));
             request.Proxy = proxy;
         }
@@ -400,7 +400,7 @@ namespace Twitter.Connector
         private static void ApplyServerCertificate(HttpWebRequest request, ExecutionContext2 settings)
         {
             string expected = settings.LL("sslcert");
-            if (StringHelper.Ry(expected) || expected.Equals("TRUSTED", StringComparison.OrdinalIgnoreCase))
+            if (StringHelper.IsNullOrEmpty(expected) || expected.Equals("TRUSTED", StringComparison.OrdinalIgnoreCase))
                 return;
             request.ServerCertificateValidationCallback = delegate (object sender, X509Certificate certificate, X509Chain chain, SslPolicyErrors errors)
             {

@@ -197,19 +197,19 @@ namespace Twitter.Connector
 			bool appOnly = false;
 			// An empty use_app_only_authentication setting leaves appOnly false; only a non-empty
 			// value is parsed, with false as the fallback.
-			bool check = StringHelper.Ry(Connection.WQ("use_app_only_authentication"));
+			bool check = StringHelper.IsNullOrEmpty(Connection.WQ("use_app_only_authentication"));
 			if(!check) {
-				appOnly = StringHelper.PL(Connection.WQ("use_app_only_authentication"), false);
+				appOnly = StringHelper.ParseBoolean(Connection.WQ("use_app_only_authentication"), false);
 			}
 			
 			Requester = new TwitterConnector(Connection);
 			 
 			// True when token and secret are both present, or when app-only mode is set with no
 			// token. Any other mix falls through to the user/password requirement below.
-			check = (!StringHelper.Ry(token) && !StringHelper.Ry(secretKey) || appOnly) && (!StringHelper.Ry(token) || !appOnly);
+			check = (!StringHelper.IsNullOrEmpty(token) && !StringHelper.IsNullOrEmpty(secretKey) || appOnly) && (!StringHelper.IsNullOrEmpty(token) || !appOnly);
 			
 			if (!check) {
-				check = !StringHelper.Ry(user) && !StringHelper.Ry(password);
+				check = !StringHelper.IsNullOrEmpty(user) && !StringHelper.IsNullOrEmpty(password);
 				if (!check) {
 					// Neither credential set is usable, so the operation stops before any request
 					// is sent.
@@ -228,7 +228,7 @@ namespace Twitter.Connector
 		/// the message.
 		/// </summary>
 		protected internal void RequireAttribute(string name) {
-			bool missing = StringHelper.Ry(Connection.WQ(name));
+			bool missing = StringHelper.IsNullOrEmpty(Connection.WQ(name));
 			if (missing) {
 				string area = "Core";
 				string message = "The '{0}' attribute must be specified.";
@@ -245,9 +245,9 @@ namespace Twitter.Connector
 		protected internal void VerifyResponse(string source, string response) {
 			HttpClientRequest request = new HttpClientRequest(source, new RequestInfo(Connection.Wu()));
 			request.E(true);
-			request.M(StringHelper.KK(response));
+			request.M(StringHelper.GetUtf8Bytes(response));
 			
-			bool empty = StringHelper.Ry(request.U());
+			bool empty = StringHelper.IsNullOrEmpty(request.U());
 			
 			if(!empty) {
 				throw new ConnectorException("500", request.U());
@@ -264,7 +264,7 @@ namespace Twitter.Connector
 		/// </summary>
 		protected internal void RunPagedQuery(string response, string path, string source, IResumable resumable) {
 			ItemBag paging = new ItemBag();
-			bool notPremium = !StringHelper.PB(Connection.WQ("ispremiumtwitter"), "true");
+			bool notPremium = !StringHelper.EqualsIgnoreCase(Connection.WQ("ispremiumtwitter"), "true");
 			if (!notPremium) {
 				paging.E("/json/next", "next");
 			} else {
@@ -299,7 +299,7 @@ namespace Twitter.Connector
 			reader.C(source);
 			reader.w(aggregates);
 			reader.h(elementMap);
-			bool flag = StringHelper.Ry(Connection.WQ("aggregateformat"));
+			bool flag = StringHelper.IsNullOrEmpty(Connection.WQ("aggregateformat"));
 			
 			if (!flag) {
 				reader.d(Connection.WQ("aggregateformat"));
@@ -327,7 +327,7 @@ namespace Twitter.Connector
 				VerifyResponse(source, response);
 			}
 			else {
-				flag = StringHelper.Ry(reader.l().DH(0).LL("errors_message"));
+				flag = StringHelper.IsNullOrEmpty(reader.l().DH(0).LL("errors_message"));
 				
 				if(!flag) {
 				   throw new ConnectorException("500", reader.l().DH(0).LL("errors_message"));
@@ -342,7 +342,7 @@ namespace Twitter.Connector
 		protected internal string GetAccountId(IOperationContext context) {
 			string accountId;
 			
-			bool missing = StringHelper.Ry(context.WQ("accountId"));
+			bool missing = StringHelper.IsNullOrEmpty(context.WQ("accountId"));
 			if (!missing) {
 				accountId = context.WQ("accountId");
 			} else {

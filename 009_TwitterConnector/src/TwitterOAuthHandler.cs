@@ -41,7 +41,7 @@ namespace Twitter.Connector {
         Item response = (Item) responses.h(0);
         if (response.i("access_token") > 0) {
           AccessToken = response.h("access_token");
-          if (!StringHelper.Ry(AccessToken)) {
+          if (!StringHelper.IsNullOrEmpty(AccessToken)) {
             try {
               // A failure to store the token is ignored. AccessToken still holds the value.
               connection.SetConnectionProperty("_persist_oauthaccesstoken", AccessToken);
@@ -50,7 +50,7 @@ namespace Twitter.Connector {
         }
         if (response.i("secret_key") > 0) {
           SecretKey = response.h("secret_key");
-          if (!StringHelper.Ry(SecretKey)) {
+          if (!StringHelper.IsNullOrEmpty(SecretKey)) {
             try {
               connection.SetConnectionProperty("_persist_oauthaccesstokensecret", SecretKey);
             } catch (System.Exception) { }

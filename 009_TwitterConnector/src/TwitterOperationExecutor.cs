@@ -30,8 +30,8 @@ namespace Twitter.Connector{
       string accessToken = ConnectionHelper.GetAccessToken(Connection);
       string accessTokenSecret =  ConnectionHelper.GetAccessTokenSecret(Connection);
       bool useAppOnlyAuth = false;
-      if (!StringHelper.Ry(Connection.GetConnectionProperty("useapponlyauthentication"))){
-        useAppOnlyAuth = StringHelper.PL(Connection.GetConnectionProperty("useapponlyauthentication"), false);
+      if (!StringHelper.IsNullOrEmpty(Connection.GetConnectionProperty("useapponlyauthentication"))){
+        useAppOnlyAuth = StringHelper.ParseBoolean(Connection.GetConnectionProperty("useapponlyauthentication"), false);
       }
       string operationName;
       EvdeFen.Sql.SqlStatement statement;
@@ -42,20 +42,20 @@ namespace Twitter.Connector{
       if (!(operationName.Equals("twitterAuth") || operationName.Equals("twitterGetUserAuthorizationURL"))){
         // With user auth both token and secret are needed; with app-only auth the token alone is
         // enough, so an empty secret is allowed there.
-        if ((StringHelper.Ry(accessToken) || StringHelper.Ry(accessTokenSecret)) && !useAppOnlyAuth || StringHelper.Ry(accessToken) && useAppOnlyAuth){
+        if ((StringHelper.IsNullOrEmpty(accessToken) || StringHelper.IsNullOrEmpty(accessTokenSecret)) && !useAppOnlyAuth || StringHelper.IsNullOrEmpty(accessToken) && useAppOnlyAuth){
           throw ErrorMessages.CreateException("Operation", "Authentication is required in all requests to Twitter. Please set the OAuth connection properties.", new object[0]);
         }
       }
       // Only checked when DevEnvironment is set; an empty SearchTerms then fails before any
       // request is sent.
-      if (!StringHelper.Ry(base.Context.WQ("DevEnvironment"))) {
-        if (StringHelper.Ry(base.Context.WQ("SearchTerms"))) {
+      if (!StringHelper.IsNullOrEmpty(base.Context.WQ("DevEnvironment"))) {
+        if (StringHelper.IsNullOrEmpty(base.Context.WQ("SearchTerms"))) {
           throw ErrorMessages.CreateException("500", "SearchTerms must be specified.", new object[0]);
         }
       }
       base.SourceRecord = base.Context.WA();
       // A '*' in pseudocolumns asks for every input to be copied onto the source record.
-      if (!StringHelper.Ry(context.WQ("pseudocolumns")) && context.WQ("pseudocolumns").IndexOf('*') != -1) {
+      if (!StringHelper.IsNullOrEmpty(context.WQ("pseudocolumns")) && context.WQ("pseudocolumns").IndexOf('*') != -1) {
         ConnectionHelper.CopyDefaultSettings(base.SourceRecord, base.Context);
       }
       if (Query.IsStoredProcedure()) {
@@ -87,12 +87,12 @@ namespace Twitter.Connector{
       /// one, and pulls up to pageSize rows from it.
       /// </summary>
       private void StartStreaming() {
-        streamTimeout = StringHelper.Pm(this.Request.LL("streamtimeout"), 0);
-        this.pageSize = StringHelper.Pm(this.Request.LL("streampagesize"), 50);
-        this.follow = StringHelper.Pn(this.Request.LL("Follow"), (string)null);
-        this.track = StringHelper.Pn(this.Request.LL("Track"), (string)null);
-        this.language = StringHelper.Pn(this.Request.LL("Language"), (string)null);
-        this.locations = StringHelper.Pn(this.Request.LL("Locations"), (string)null);
+        streamTimeout = StringHelper.ToInt(this.Request.LL("streamtimeout"), 0);
+        this.pageSize = StringHelper.ToInt(this.Request.LL("streampagesize"), 50);
+        this.follow = StringHelper.IfEmpty(this.Request.LL("Follow"), (string)null);
+        this.track = StringHelper.IfEmpty(this.Request.LL("Track"), (string)null);
+        this.language = StringHelper.IfEmpty(this.Request.LL("Language"), (string)null);
+        this.locations = StringHelper.IfEmpty(this.Request.LL("Locations"), (string)null);
         MapColumns(new StringCollection<string>(), new ItemBag());
         this.Request.eP("timeout", "0");
         this.Request.eP("streamtype", "public");
@@ -110,7 +110,7 @@ namespace Twitter.Connector{
           StreamHolder holder = (StreamHolder)store.yL("iterator");
           // An existing stream with no rows@next token means the caller is not asking for the next
           // page, so nothing is polled.
-          if (holder != null && StringHelper.Ry(Request.LL("rows@next"))) {
+          if (holder != null && StringHelper.IsNullOrEmpty(Request.LL("rows@next"))) {
             return;
           }
           if (holder != null) {
@@ -154,7 +154,7 @@ namespace Twitter.Connector{
         } catch (ConnectorException ex) {
           // A timeout ends the stream quietly: it is closed and dropped and the rows already
           // received stand; any other error is rethrown.
-          if (StringHelper.KL(ex).ToLower().Contains("timeout")) {
+          if (StringHelper.GetMessage(ex).ToLower().Contains("timeout")) {
             if (this.stream != null) {
               this.stream.Le();
             }
@@ -179,98 +179,98 @@ namespace Twitter.Connector{
           return result;
         } else if (operationName.Equals("twitterStatusHomeTimeline")) {
           isHomeTimeline = true;
-          if (!StringHelper.Ry(context.WQ("id"))) { // return one status
+          if (!StringHelper.IsNullOrEmpty(context.WQ("id"))) { // return one status
             this.OperationName = "twitterStatusShow";
-          } else if (!StringHelper.Ry(context.WQ("user_id")) || !StringHelper.Ry(context.WQ("screen_name"))) {
+          } else if (!StringHelper.IsNullOrEmpty(context.WQ("user_id")) || !StringHelper.IsNullOrEmpty(context.WQ("screen_name"))) {
             this.OperationName = "twitterStatusUserTimeline";
-          } else if (!StringHelper.Ry(context.WQ("from_user_screen_name"))) {
+          } else if (!StringHelper.IsNullOrEmpty(context.WQ("from_user_screen_name"))) {
             this.Request.eP("screen_name", context.WQ("from_user_screen_name"));
             this.OperationName = "twitterStatusUserTimeline";
-          } else if (!StringHelper.Ry(context.WQ("from_user_id"))) {
+          } else if (!StringHelper.IsNullOrEmpty(context.WQ("from_user_id"))) {
             this.Request.eP("user_id", context.WQ("from_user_id"));
             this.OperationName = "twitterStatusUserTimeline";
-          } else if (!StringHelper.Ry(context.WQ("list_id")) || !StringHelper.Ry(context.WQ("slug")) && (!StringHelper.Ry(context.WQ("owner_user_id")) || !StringHelper.Ry(context.WQ("owner_screen_name")))) {
+          } else if (!StringHelper.IsNullOrEmpty(context.WQ("list_id")) || !StringHelper.IsNullOrEmpty(context.WQ("slug")) && (!StringHelper.IsNullOrEmpty(context.WQ("owner_user_id")) || !StringHelper.IsNullOrEmpty(context.WQ("owner_screen_name")))) {
             this.OperationName = "twitterListStatuses";
-          } else if (!StringHelper.Ry(context.WQ("searchterms"))) {
+          } else if (!StringHelper.IsNullOrEmpty(context.WQ("searchterms"))) {
             this.OperationName = "twitterSearch";
-          } else if (!StringHelper.Ry(ConnectionHelper.GetSearchTerms(Connection))) {
+          } else if (!StringHelper.IsNullOrEmpty(ConnectionHelper.GetSearchTerms(Connection))) {
             this.Request.eP("searchterms", ConnectionHelper.GetSearchTerms(Connection));
             this.OperationName = "twitterSearch";
-          } else if (StringHelper.Ry(accessToken) || StringHelper.Ry(accessTokenSecret)) {
+          } else if (StringHelper.IsNullOrEmpty(accessToken) || StringHelper.IsNullOrEmpty(accessTokenSecret)) {
             throw ErrorMessages.CreateException("Operation", "You must specify the SearchTerms, User, or List fields to retrieve Tweets with application-only authentication.", new object[0]);
           }
 
         } else if (operationName.Equals("twitterStatusUpdate")) {
-          if (!StringHelper.Ry(context.WQ("id"))) {
+          if (!StringHelper.IsNullOrEmpty(context.WQ("id"))) {
             this.OperationName = "twitterStatusRetweet";
-          } else if (!StringHelper.Ry(context.WQ("retweetid"))) {
+          } else if (!StringHelper.IsNullOrEmpty(context.WQ("retweetid"))) {
             this.Request.eP("id", context.WQ("retweetid"));
             this.OperationName = "twitterStatusRetweet";
           }
         } else if (operationName.Equals("twitterDirectMessageSent") || operationName.Equals("twitterDirectMessageList")) {
-          if (!StringHelper.Ry(context.WQ("id"))) {
+          if (!StringHelper.IsNullOrEmpty(context.WQ("id"))) {
             this.OperationName = "twitterDirectMessageGet";
           }
         } else if (operationName.Equals("twitterStatusRetweetsOfMe")) {
-          if (!StringHelper.Ry(context.WQ("id"))) {
+          if (!StringHelper.IsNullOrEmpty(context.WQ("id"))) {
             this.OperationName = "twitterStatusRetweetsId";
           }
 
         } else if (operationName.Equals("twitterUserLookup")) {
           // With no user, id or search given, a fixed screen name is looked up so the query still
           // returns a row.
-          if (StringHelper.Ry(context.WQ("user_id")) && StringHelper.Ry(context.WQ("screen_name")) && StringHelper.Ry(context.WQ("id")) && StringHelper.Ry(context.WQ("searchterms"))) {
+          if (StringHelper.IsNullOrEmpty(context.WQ("user_id")) && StringHelper.IsNullOrEmpty(context.WQ("screen_name")) && StringHelper.IsNullOrEmpty(context.WQ("id")) && StringHelper.IsNullOrEmpty(context.WQ("searchterms"))) {
             this.Request.eP("screen_name", "twitter");
-          } else if (!StringHelper.Ry(context.WQ("id"))) {
+          } else if (!StringHelper.IsNullOrEmpty(context.WQ("id"))) {
             this.Request.eP("user_id", context.WQ("id"));
-          } else if (!StringHelper.Ry(context.WQ("searchterms"))) {
+          } else if (!StringHelper.IsNullOrEmpty(context.WQ("searchterms"))) {
             OperationName = "twitterUserSearch";
-          } else if (!StringHelper.Ry(ConnectionHelper.GetSearchTerms(Connection))) {
+          } else if (!StringHelper.IsNullOrEmpty(ConnectionHelper.GetSearchTerms(Connection))) {
             this.Request.eP("searchterms", ConnectionHelper.GetSearchTerms(Connection));
             this.OperationName = "twitterUserSearch";
           }
 
         } else if (operationName.Equals("twitterListAll")){
-            if (!StringHelper.Ry(context.WQ("id")) || !StringHelper.Ry(context.WQ("slug")) && (!StringHelper.Ry(context.WQ("owner_user_id")) || !StringHelper.Ry(context.WQ("owner_screen_name")))) {
+            if (!StringHelper.IsNullOrEmpty(context.WQ("id")) || !StringHelper.IsNullOrEmpty(context.WQ("slug")) && (!StringHelper.IsNullOrEmpty(context.WQ("owner_user_id")) || !StringHelper.IsNullOrEmpty(context.WQ("owner_screen_name")))) {
               this.OperationName = "twitterListShow";
-            } else if (!StringHelper.Ry(context.WQ("member_id")) || !StringHelper.Ry(context.WQ("member_screen_name"))) {
+            } else if (!StringHelper.IsNullOrEmpty(context.WQ("member_id")) || !StringHelper.IsNullOrEmpty(context.WQ("member_screen_name"))) {
               this.OperationName = "twitterListMemberships";
-            } else if ((StringHelper.Ry(context.WQ("subscriber_id")) && StringHelper.Ry(context.WQ("subscriber_screen_name"))) && (StringHelper.Ry(accessToken) || StringHelper.Ry(accessTokenSecret))) {
+            } else if ((StringHelper.IsNullOrEmpty(context.WQ("subscriber_id")) && StringHelper.IsNullOrEmpty(context.WQ("subscriber_screen_name"))) && (StringHelper.IsNullOrEmpty(accessToken) || StringHelper.IsNullOrEmpty(accessTokenSecret))) {
               throw ErrorMessages.CreateException("Operation", "You must specify the Subscriber, Member, Owner, or ListId fields to retrieve Lists with application-only authentication.", new object[0]);
             }
 
         } else if (operationName.Equals("twitterUserFollowers") || operationName.Equals("twitterUserFollowing") || operationName.Equals("twitterUserFollow")) {
-          if (!StringHelper.Ry(context.WQ("Following_User_Id"))) {
+          if (!StringHelper.IsNullOrEmpty(context.WQ("Following_User_Id"))) {
             this.Request.eP("user_id", context.WQ("Following_User_Id"));
-          } else if (!StringHelper.Ry(context.WQ("Followers_Of_User_Id"))) {
+          } else if (!StringHelper.IsNullOrEmpty(context.WQ("Followers_Of_User_Id"))) {
             this.Request.eP("user_id", context.WQ("Followers_Of_User_Id"));
-          } else if (!StringHelper.Ry(context.WQ("Following_Screen_Name"))) {
+          } else if (!StringHelper.IsNullOrEmpty(context.WQ("Following_Screen_Name"))) {
             this.Request.eP("screen_name", context.WQ("Following_Screen_Name"));
-          } else if (!StringHelper.Ry(context.WQ("Followers_Of_Screen_Name"))) {
+          } else if (!StringHelper.IsNullOrEmpty(context.WQ("Followers_Of_Screen_Name"))) {
             this.Request.eP("screen_name", context.WQ("Followers_Of_Screen_Name"));
-          } else if (StringHelper.Ry(accessToken) || StringHelper.Ry(accessTokenSecret)) {
+          } else if (StringHelper.IsNullOrEmpty(accessToken) || StringHelper.IsNullOrEmpty(accessTokenSecret)) {
             throw ErrorMessages.CreateException("Operation", "Either a screen name or user Id must be specified to call this operation with app-only authentication.", new object[0]);
           }
 
         } else if (operationName.Equals("twitterUserUnfollow")) {
-          if(!StringHelper.Ry(context.WQ("id"))) {
+          if(!StringHelper.IsNullOrEmpty(context.WQ("id"))) {
             this.Request.eP("user_id", context.WQ("id"));
           }
         }
       
         // These tables belong to the signed-in user and need both token and secret even if
         // app-only auth passed earlier.
-        if ((operationName.Equals("twitterStatusMentions") || operationName.Equals("twitterFavoritesGet") || operationName.Equals("twitterDirectMessageSent") || operationName.Equals("twitterDirectMessageList") || operationName.Equals("twitterStatusRetweetsOfMe")) && (StringHelper.Ry(accessToken) || StringHelper.Ry(accessTokenSecret)))
+        if ((operationName.Equals("twitterStatusMentions") || operationName.Equals("twitterFavoritesGet") || operationName.Equals("twitterDirectMessageSent") || operationName.Equals("twitterDirectMessageList") || operationName.Equals("twitterStatusRetweetsOfMe")) && (StringHelper.IsNullOrEmpty(accessToken) || StringHelper.IsNullOrEmpty(accessTokenSecret)))
         {
             throw ErrorMessages.CreateException("Operation", "You must use user authentication to interact with this table.", new object[0]);
         }
 
         if (operationName.Equals("twitterFavoritesGet")) {
-          if (!StringHelper.Ry(context.WQ("id"))) {
+          if (!StringHelper.IsNullOrEmpty(context.WQ("id"))) {
             // Changes only the returned name, not OperationName as the branches above do.
             operationName = "twitterStatusShow";
           }
-        } else if((operationName.Equals("twitterListMembers") || operationName.Equals("twitterListSubscribers")) && StringHelper.Ry(context.WQ("list_id"))){
+        } else if((operationName.Equals("twitterListMembers") || operationName.Equals("twitterListSubscribers")) && StringHelper.IsNullOrEmpty(context.WQ("list_id"))){
             // List members and subscribers need a list; a fixed list id is used when none is
             // given.
             this.Request.eP("list_id", "2031945");
@@ -326,10 +326,10 @@ namespace Twitter.Connector{
         TextBuilder metrics = new TextBuilder();
         for (int index = 0; index < this.columns.Length; index++) {
           string xpath = this.columns[index].GetExtraInfo("other:relativexpath");
-          if (!StringHelper.Ry(xpath)) {
+          if (!StringHelper.IsNullOrEmpty(xpath)) {
             // Aggregate columns go to separate xpath lists so their whole element is returned
             // instead of one value.
-            if (StringHelper.PL(this.columns[index].GetExtraInfo("other:isaggregate"), false)) {
+            if (StringHelper.ParseBoolean(this.columns[index].GetExtraInfo("other:isaggregate"), false)) {
               this.Request.eP("aggregatexpaths#", xpath);
               this.Request.eP("aggregatenames#", this.columns[index].GetColumnName());
             } else {
@@ -339,25 +339,25 @@ namespace Twitter.Connector{
             
           }
           string outputName = this.columns[index].GetColumnName();
-          if(!StringHelper.Ry(this.columns[index].GetExtraInfo("other:outputname"))){
+          if(!StringHelper.IsNullOrEmpty(this.columns[index].GetExtraInfo("other:outputname"))){
             outputName = this.columns[index].GetExtraInfo("other:outputname");
           }
-          bool isPseudoColumn = StringHelper.PL(this.columns[index].GetExtraInfo("IsPseudoColumn"), false);
+          bool isPseudoColumn = StringHelper.ParseBoolean(this.columns[index].GetExtraInfo("IsPseudoColumn"), false);
           // Pseudo columns are inputs, not outputs, and columns are left unmapped entirely when
           // DevEnvironment is set.
-          if (!isPseudoColumn && StringHelper.Ry(this.Context.WQ("DevEnvironment"))) {
+          if (!isPseudoColumn && StringHelper.IsNullOrEmpty(this.Context.WQ("DevEnvironment"))) {
             columnMap.E(outputName.ToLower(), this.columns[index]);
           }
-          if (!StringHelper.Ry(this.columns[index].GetExtraInfo("other:reflectvalue")) && StringHelper.PL(this.columns[index].GetExtraInfo("other:reflectvalue"), false)) {
+          if (!StringHelper.IsNullOrEmpty(this.columns[index].GetExtraInfo("other:reflectvalue")) && StringHelper.ParseBoolean(this.columns[index].GetExtraInfo("other:reflectvalue"), false)) {
             reflectedColumns.Add(this.columns[index].GetColumnName());
           }
-          if (StringHelper.PL(this.columns[index].GetExtraInfo("other:metric"), false)) {
+          if (StringHelper.ParseBoolean(this.columns[index].GetExtraInfo("other:metric"), false)) {
             // Builds a comma list without a leading comma, e.g. columns a and b give "a,b".
             metrics.Ft(metrics.q() == 0 ? outputName : "," + outputName);
           }
           // A column default is applied only when the request has no value under that name
           // already.
-          if (!StringHelper.Ry(this.columns[index].GetExtraInfo("other:default")) && StringHelper.Ry(this.Request.LL(outputName))) {
+          if (!StringHelper.IsNullOrEmpty(this.columns[index].GetExtraInfo("other:default")) && StringHelper.IsNullOrEmpty(this.Request.LL(outputName))) {
             this.Request.eP(outputName, this.columns[index].GetExtraInfo("other:default"));
           }
         }
@@ -412,7 +412,7 @@ namespace Twitter.Connector{
       }
       public void ReceiveRow(ExecutionContext2 row) {
         if (this.isHomeTimeline) {
-          if (!StringHelper.Ry(row.LL("retweeted_status_full_text"))) {
+          if (!StringHelper.IsNullOrEmpty(row.LL("retweeted_status_full_text"))) {
             string fullText = row.LL("full_text");
             // Keeps the text up to and including the first colon, then appends the untruncated
             // retweet text; with no colon the prefix is empty.
@@ -435,7 +435,7 @@ namespace Twitter.Connector{
         int count = 0;
         while (this.stream.Lt() && count < this.pageSize) {
           count++;
-          this.stream.Ly().eP("rows@next", StringHelper.J() + "|" + StringHelper.J());
+          this.stream.Ly().eP("rows@next", StringHelper.NewToken() + "|" + StringHelper.NewToken());
           this.stream.Ly().eP("track", this.track);
           this.stream.Ly().eP("follow", this.follow);
           this.stream.Ly().eP("language", this.language);

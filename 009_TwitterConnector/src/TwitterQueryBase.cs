@@ -50,14 +50,14 @@ namespace Twitter.Connector {
         Parameters = (EvdeFen.Sql.QueryParameterCollection) context.LR("parameters");
 
         this.Request = context.WA();
-        StringHelper.gI(context.Wu(), this.Request, false);
+        StringHelper.CopyValues(context.Wu(), this.Request, false);
         // Error paths and codes must be set on the request before any call, so that service errors
         // are recognised.
-        StringHelper.A(this.Request, ErrorPaths.ErrorMessagePaths, ErrorPaths.ErrorCodePaths, ErrorPaths.DuplicateErrorCodePaths, ErrorPaths.UnavailableCodes, "EQUALS");
+        StringHelper.SetErrorPaths(this.Request, ErrorPaths.ErrorMessagePaths, ErrorPaths.ErrorCodePaths, ErrorPaths.DuplicateErrorCodePaths, ErrorPaths.UnavailableCodes, "EQUALS");
         ConnectionHelper.ApplyConnectionSettings(context, this.Request);
-        SqlOptions.SetEnhancedSqlSupport(StringHelper.PL(this.Request.LL("SupportEnhancedSQL"), true));
+        SqlOptions.SetEnhancedSqlSupport(StringHelper.ParseBoolean(this.Request.LL("SupportEnhancedSQL"), true));
 
-        if (!StringHelper.Ry(context.WQ("include_entities"))) {
+        if (!StringHelper.IsNullOrEmpty(context.WQ("include_entities"))) {
           // Only "true", "t" or "1" (any case) turn entities on. Any other value sends nothing, so
           // the service default applies.
           var includeEntities = context.WQ("include_entities").ToLower();
@@ -65,11 +65,11 @@ namespace Twitter.Connector {
             this.Request.eP("include_entities", "true");
           }
         }
-				if (!StringHelper.Ry(context.WQ("include_retweets"))) {
-					this.Request.eP("include_retweets", StringHelper.Rc(StringHelper.PL(context.WQ("include_retweets"), true)).ToLower());
+				if (!StringHelper.IsNullOrEmpty(context.WQ("include_retweets"))) {
+					this.Request.eP("include_retweets", StringHelper.FromBool(StringHelper.ParseBoolean(context.WQ("include_retweets"), true)).ToLower());
 				}
 
-				if (!StringHelper.Ry(context.WQ("limit"))) {
+				if (!StringHelper.IsNullOrEmpty(context.WQ("limit"))) {
           // A non-numeric limit makes Int32.Parse throw here.
           this.RowLimit = Int32.Parse(context.WQ("limit"));
         } else {
@@ -78,24 +78,24 @@ namespace Twitter.Connector {
 
         this.OperationName = context.WQ("operationname");
 
-        if (!StringHelper.Ry(this.Context.WQ("nextpagetoken"))) {
+        if (!StringHelper.IsNullOrEmpty(this.Context.WQ("nextpagetoken"))) {
           this.Request.eP("nextpagetoken", this.Context.WQ("nextpagetoken"));
         }
 
         // rows@next holds "token|count", for example "12345|3". The token resumes paging as max_id
         // and the count is the number of rows already returned. A value without "|" throws an
         // index error.
-        if (!StringHelper.Ry(this.Context.WQ("rows@next"))) {
-          this.Request.eP("nextpagetoken", StringHelper.et(this.Context.WQ("rows@next"), "|")[0]);
-          this.Request.eP("resultsreturned", StringHelper.et(this.Context.WQ("rows@next"), "|")[1]);
+        if (!StringHelper.IsNullOrEmpty(this.Context.WQ("rows@next"))) {
+          this.Request.eP("nextpagetoken", StringHelper.Split(this.Context.WQ("rows@next"), "|")[0]);
+          this.Request.eP("resultsreturned", StringHelper.Split(this.Context.WQ("rows@next"), "|")[1]);
           this.Request.eP("paramnames#", "max_id");
-          this.Request.eP("paramvalues#", StringHelper.et(this.Context.WQ("rows@next"), "|")[0]);
+          this.Request.eP("paramvalues#", StringHelper.Split(this.Context.WQ("rows@next"), "|")[0]);
         } else {
           this.Request.eP("resultsreturned", "0");
         }
 
         // This check runs last, so the paging inputs are already on the request when it throws.
-        if (requireOperation && StringHelper.Ry(this.OperationName))
+        if (requireOperation && StringHelper.IsNullOrEmpty(this.OperationName))
           throw ErrorMessages.CreateException("Core", "The OperationName must be specified.", new object[0]);
     }
 
@@ -105,7 +105,7 @@ namespace Twitter.Connector {
     ///<returns>The operation for the name, or null when the name is unknown.</returns>
     public ICommand CreateOperation(string name) {
       ICommand command = null;
-      if (!StringHelper.Ry(name)) {
+      if (!StringHelper.IsNullOrEmpty(name)) {
         if (name.Equals("twitterAuth")) command = new TwitterAuthCommand();
         else if (name.Equals("twitterAccountSettings")) command = new AccountSettingsConnector();
 
@@ -175,10 +175,10 @@ namespace Twitter.Connector {
     /// </summary>
     public void FetchPages(ItemBag columns, StringCollection<string> names) {
       int chunks = 0;
-      if (!StringHelper.Ry(this.Context.WQ("rows@next"))) {
+      if (!StringHelper.IsNullOrEmpty(this.Context.WQ("rows@next"))) {
         // Count of rows returned by earlier pages, taken from the second part of rows@next. It
         // must be numeric.
-        chunks = Int32.Parse(StringHelper.et(this.Context.WQ("rows@next"), "|")[1]);
+        chunks = Int32.Parse(StringHelper.Split(this.Context.WQ("rows@next"), "|")[1]);
       }
 
       var resultsLeft = true;
@@ -199,7 +199,7 @@ namespace Twitter.Connector {
         string nextPageIdOrCursor = "";
         // Premium connections page with the record's "next" value. Others use the "nextpage"
         // field.
-        if (StringHelper.PL(this.Connection.GetConnectionProperty("IsPremiumTwitter"), false)) {
+        if (StringHelper.ParseBoolean(this.Connection.GetConnectionProperty("IsPremiumTwitter"), false)) {
           nextPageIdOrCursor = record.LL("next");
         }
         else
@@ -207,7 +207,7 @@ namespace Twitter.Connector {
           nextPageIdOrCursor = record.eD("nextpage", 0);
         }
 
-        if (!StringHelper.Ry(nextPageIdOrCursor)) {
+        if (!StringHelper.IsNullOrEmpty(nextPageIdOrCursor)) {
           // The continuation is set only while the limit still allows more rows. It carries the
           // running count plus one.
           if (resultsLeft) {

@@ -40,7 +40,7 @@ namespace Twitter.Connector
                     QueryParameter parameter = queryParameterCollection.Get(i);
                     array[i] = -1;
                     for(int k = 0; k < columnInfoArray.Length; ++k) {
-                        if (!StringHelper.PB(parameter.GetName(), "@" + ( StringHelper.Ry(columnInfoArray[k].GetColumnAlias()) ? columnInfoArray[k].GetColumnName() : columnInfoArray[k].GetColumnAlias() ))) {
+                        if (!StringHelper.EqualsIgnoreCase(parameter.GetName(), "@" + ( StringHelper.IsNullOrEmpty(columnInfoArray[k].GetColumnAlias()) ? columnInfoArray[k].GetColumnName() : columnInfoArray[k].GetColumnAlias() ))) {
                             continue;
                         }
                         array[i] = k;
@@ -93,7 +93,7 @@ namespace Twitter.Connector
                             obj.b++;
                         } catch (System.Exception e) {
                             if (asd != null) {
-                                asd.Log(2, "", "Updating duplicate row is failed. Error:{0}", StringHelper.KL(e));
+                                asd.Log(2, "", "Updating duplicate row is failed. Error:{0}", StringHelper.GetMessage(e));
                             }
                             // The first failing row stops the loop; with a transaction requested,
                             // earlier updates are rolled back below.

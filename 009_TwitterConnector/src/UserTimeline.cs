@@ -14,7 +14,7 @@ namespace Twitter.Connector {
         this.GetTimeline(this.Connection.Wu());
       }
       catch (Exception ex) {
-                throw new ApiException(StringHelper.KL(ex));
+                throw new ApiException(StringHelper.GetMessage(ex));
       }
     }
 
@@ -27,19 +27,19 @@ namespace Twitter.Connector {
                 ItemBag headers = new ItemBag();
 
                 // At least one of user_id or screen_name is required; both may be sent together.
-                if (StringHelper.Ry(userid) && StringHelper.Ry(screenname))
+                if (StringHelper.IsNullOrEmpty(userid) && StringHelper.IsNullOrEmpty(screenname))
                 {
                         throw ErrorMessages.CreateException("Status User Timeline", "The user_id or screen_name must be specified.", new object[0]);
                 }
-                if (!StringHelper.Ry(userid))
+                if (!StringHelper.IsNullOrEmpty(userid))
                 {
                         headers.E("user_id", userid);
                 }
-                if (!StringHelper.Ry(screenname))
+                if (!StringHelper.IsNullOrEmpty(screenname))
                 {
                         headers.E("screen_name", screenname);
                 }
-                if (!StringHelper.Ry(this.Connection.WQ("min_id")))
+                if (!StringHelper.IsNullOrEmpty(this.Connection.WQ("min_id")))
                 {
                         // min_id is passed through unchanged as since_id, which the service treats
                         // as exclusive.
@@ -47,11 +47,11 @@ namespace Twitter.Connector {
                 }
                 // A page token takes precedence over a caller max_id, so later pages keep moving
                 // backward.
-                if (!StringHelper.Ry(this.Connection.WQ("nextpagetoken")))
+                if (!StringHelper.IsNullOrEmpty(this.Connection.WQ("nextpagetoken")))
                 {
                         headers.E("max_id", this.Connection.WQ("nextpagetoken"));
                 }
-                else if (!StringHelper.Ry(this.Connection.WQ("max_id")))
+                else if (!StringHelper.IsNullOrEmpty(this.Connection.WQ("max_id")))
                 {
                         headers.E("max_id", this.Connection.WQ("max_id"));
                 }
@@ -63,7 +63,7 @@ namespace Twitter.Connector {
 
                 // include_rts is sent only when include_retweets is not true, with true as the
                 // default when unset.
-                if (!StringHelper.PL(this.Connection.WQ("include_retweets"), true))
+                if (!StringHelper.ParseBoolean(this.Connection.WQ("include_retweets"), true))
                 {
                         headers.E("include_rts", this.Connection.WQ("include_retweets"));
                 }
@@ -108,7 +108,7 @@ namespace Twitter.Connector {
     /// and would repeat that row; a missing id becomes 0 and yields -1.
     /// </summary>
     public void SetNextPage(IOperationContext output) {
-                output.Wn().eP("nextpage", (StringHelper.Px(output.Wn().LL("id"), 0L) - 1L).ToString());
+                output.Wn().eP("nextpage", (StringHelper.ParseInt64(output.Wn().LL("id"), 0L) - 1L).ToString());
                 output.Ws();
         }
     public void OnResponse(IResultSink<ExecutionContext2> e) {

@@ -118,7 +118,7 @@ namespace Twitter.Connector
         public static ItemList ap(string value, string separator)
         {
             ItemList parts = new ItemList();
-            foreach (string part in StringHelper.et(value, separator))
+            foreach (string part in StringHelper.Split(value, separator))
                 parts.Add(part);
             return parts;
         }
@@ -256,7 +256,7 @@ namespace Twitter.Connector
         public static string[] G(string text, string separator, bool trim, bool keepEmpty)
         {
             List<string> parts = new List<string>();
-            foreach (string part in StringHelper.et(text, separator))
+            foreach (string part in StringHelper.Split(text, separator))
             {
                 string value = trim ? part.Trim() : part;
                 if (keepEmpty || value.Length > 0)

@@ -124,7 +124,7 @@ namespace System.Data.CData.Twitter
 
         public override int ConnectionTimeout
         {
-            get { return StringHelper.Pm(ConnString.Timeout, 60); }
+            get { return StringHelper.ToInt(ConnString.Timeout, 60); }
         }
 
         public override string Database { get { return null; } }
