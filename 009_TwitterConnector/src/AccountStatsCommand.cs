@@ -118,7 +118,7 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
       // A list such as ('a','b') is split on commas and each quote pair is stripped. The first 19
       // ids go into this request and the rest carry over as the next page.
       if (entityIds.StartsWith("(")) {
-      string[] ids = StringHelper.Split(StringHelper2.N(entityIds, 1, entityIds.Length - 1), ",");
+      string[] ids = StringHelper.Split(StringHelper2.Substring(entityIds, 1, entityIds.Length - 1), ",");
       TextBuilder current = new TextBuilder();
       for (int i = 0; i < ids.Length; i++) { 
         string id = ids[i].Substring(1, ids[i].Length - 2);

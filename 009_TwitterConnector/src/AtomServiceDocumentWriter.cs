@@ -98,7 +98,7 @@ namespace Twitter.Connector
                 int x1 = this.BaseUri.IndexOf(".rsc");
                 if (x1 > -1)
                 {
-                    this.BaseUri = StringHelper2.N(this.BaseUri, 0, x1 + 4) + "/";
+                    this.BaseUri = StringHelper2.Substring(this.BaseUri, 0, x1 + 4) + "/";
                 }
 
 				string db = RequestDatabase.o(SessionFactory.M());
@@ -139,7 +139,7 @@ namespace Twitter.Connector
             }
             else
             {
-                if (StringHelper2.V(fo, "xml") || StringHelper2.V(fo, "application/atom+xml"))
+                if (StringHelper2.EqualsIgnoreCase(fo, "xml") || StringHelper2.EqualsIgnoreCase(fo, "application/atom+xml"))
                 {
                     contentType = "application/xml;charset=utf-8";
                 }

@@ -738,7 +738,7 @@ namespace Twitter.Connector
 									if (!skip)
 									{
 										string method = meta.yO("", false);
-										skip = method != null && !StringHelper2.V(method, "post") && !StringHelper2.V(method, "get");
+										skip = method != null && !StringHelper2.EqualsIgnoreCase(method, "post") && !StringHelper2.EqualsIgnoreCase(method, "get");
 										if (!skip)
 										{
 											meta.eI("data:httpmethod", value.ToLower());
@@ -992,7 +992,7 @@ namespace Twitter.Connector
 																																						if (!skip)
 																																						{
 																																							KeyValue declaration = new KeyValue();
-																																							declaration.V("xml" + StringHelper2.S(name, 1) + "=" + value);
+																																							declaration.V("xml" + StringHelper2.Substring(name, 1) + "=" + value);
 																																							skip = declaration.j == null;
 																																							if (!skip)
 																																							{
@@ -1005,7 +1005,7 @@ namespace Twitter.Connector
 																																							if (!skip)
 																																							{
 																																								KeyValue declaration = new KeyValue();
-																																								declaration.V(StringHelper2.S(name, 1) + "=" + value);
+																																								declaration.V(StringHelper2.Substring(name, 1) + "=" + value);
 																																								skip = declaration.j == null;
 																																								if (!skip)
 																																								{

@@ -213,7 +213,7 @@ namespace Twitter.Connector
 					}
 					columns[m] = fullname;
 					values[m] = metadata.yO(fullname, true);
-					types[m] = metadata.h(tablename + "_" + StringHelper2.S(fullname, tablename.Length + 1) + "_type");
+					types[m] = metadata.h(tablename + "_" + StringHelper2.Substring(fullname, tablename.Length + 1) + "_type");
                 }
 
                 for (int c = 0; c < count; c++)
@@ -478,7 +478,7 @@ namespace Twitter.Connector
 
 		private void RemoveTrailingComma(TextBuilder SC)
 		{
-			if (StringHelper.EqualsOrdinal(", ", StringHelper2.X(SC, SC.q() - ", ".Length)))
+			if (StringHelper.EqualsOrdinal(", ", StringHelper2.Substring(SC, SC.q() - ", ".Length)))
 			{
 				SC.q(SC.q() - ", ".Length, SC.q());
 			}

@@ -322,7 +322,7 @@ namespace Twitter.Connector
                }
              }
            }
-          else if (aju.G().Equals(StringHelper2.N(d, 0, d.LastIndexOf("/"))+"/"+JsonStreamCore.o))
+          else if (aju.G().Equals(StringHelper2.Substring(d, 0, d.LastIndexOf("/"))+"/"+JsonStreamCore.o))
            {
             if (!StringHelper.IsNullOrEmpty(countPrefix))
              {
@@ -337,7 +337,7 @@ namespace Twitter.Connector
                }
              }
             counters[1]++;
-            string w=StringHelper2.N(d, 0, d.LastIndexOf("/"))+"/"+JsonStreamCore.o+"/"+KeySuffix;
+            string w=StringHelper2.Substring(d, 0, d.LastIndexOf("/"))+"/"+JsonStreamCore.o+"/"+KeySuffix;
             if (base.e.ContainsKey(w))
              {
               string y=(string)base.e.q(w);

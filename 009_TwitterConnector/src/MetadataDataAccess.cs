@@ -325,7 +325,7 @@ namespace Twitter.Connector {
                     for (int i = 0; i < vals.i(); i++) {
                         var name = StringHelper.ToLower(vals.q(i).LL("PropertyName"));
                         // strip RTK or oauth values
-                        if (StringHelper2.V(name, "RTK") || StringHelper2.V(name, "OAuthClientId") || StringHelper2.V(name, "OAuthClientSecret")) {
+                        if (StringHelper2.EqualsIgnoreCase(name, "RTK") || StringHelper2.EqualsIgnoreCase(name, "OAuthClientId") || StringHelper2.EqualsIgnoreCase(name, "OAuthClientSecret")) {
                             continue;
                         }
                         if (propNames.Contains(name)) {
@@ -1697,10 +1697,10 @@ namespace Twitter.Connector {
                     continue;
                 }
                 bool matches = false;
-                if (StringHelper2.V(op, "LIKE")) {
+                if (StringHelper2.EqualsIgnoreCase(op, "LIKE")) {
                     matches = LikePattern.Matches(cell, StringHelper.ToLikePattern(value));
                 } else if (op.Equals("=")) {
-                    matches = StringHelper2.V(cell, value);
+                    matches = StringHelper2.EqualsIgnoreCase(cell, value);
                 }
                 if (matches) {
                     ret.Add(row);
@@ -2069,7 +2069,7 @@ namespace Twitter.Connector {
             string realColumn = columnName;
             string resolvedColumn = columnName;
             foreach (var col in select.GetColumns()) {
-                if (StringHelper2.V(columnName, col.GetAlias()) || StringHelper2.V(columnName, col.GetColumnName())) {
+                if (StringHelper2.EqualsIgnoreCase(columnName, col.GetAlias()) || StringHelper2.EqualsIgnoreCase(columnName, col.GetColumnName())) {
                     realColumn = col.GetColumnName();
                     resolvedColumn = col.GetAlias();
                     break;
@@ -2077,7 +2077,7 @@ namespace Twitter.Connector {
             }
 
             var value = EvaluateCriteriaValue(select, realColumn, parameters, IsRemoteQuery);
-            if (value == null && !StringHelper2.V(realColumn, resolvedColumn)) {
+            if (value == null && !StringHelper2.EqualsIgnoreCase(realColumn, resolvedColumn)) {
                 return EvaluateCriteriaValue(select, resolvedColumn, parameters, IsRemoteQuery);
             }
             return value;

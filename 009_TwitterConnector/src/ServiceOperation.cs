@@ -551,8 +551,8 @@ namespace Twitter.Connector
 							int colon = localName.IndexOf(':');
 							if(colon != -1)
 							{
-								prefix = StringHelper2.N(localName, 0, colon);
-								localName = StringHelper2.S(localName, colon + 1);
+								prefix = StringHelper2.Substring(localName, 0, colon);
+								localName = StringHelper2.Substring(localName, colon + 1);
 							}
 							else if(NamespacePrefixes.G() > 0)
 							{
@@ -693,15 +693,15 @@ namespace Twitter.Connector
 					{
 						Link = value;
 					}
-					else if(StringHelper2.V(key, "strict"))
+					else if(StringHelper2.EqualsIgnoreCase(key, "strict"))
 					{
 						Strict = value.ToLower().Equals("true");
 					}
-					else if(StringHelper2.V(key, "treatas"))
+					else if(StringHelper2.EqualsIgnoreCase(key, "treatas"))
 					{
 						TreatAs = value;
 					}
-					else if(StringHelper2.V(key, "keywords"))
+					else if(StringHelper2.EqualsIgnoreCase(key, "keywords"))
 					{
 						Keywords = value;
 					}
@@ -709,23 +709,23 @@ namespace Twitter.Connector
 					{
 						Properties = value;
 					}
-					else if(StringHelper2.V(key, "validate"))
+					else if(StringHelper2.EqualsIgnoreCase(key, "validate"))
 					{
 						Validate = value.ToLower().Equals("true") ? 1 : 0;
 					}
-					else if(StringHelper2.V(key, "compileoptions"))
+					else if(StringHelper2.EqualsIgnoreCase(key, "compileoptions"))
 					{
 						compileOptions = ParseCompileOptions(value);
 					}
-					else if(StringHelper2.V(key, "connection"))
+					else if(StringHelper2.EqualsIgnoreCase(key, "connection"))
 					{
 						Connection = value;
 					}
-					else if(StringHelper2.V(key, "restrictuser"))
+					else if(StringHelper2.EqualsIgnoreCase(key, "restrictuser"))
 					{
 						RestrictUser = value;
 					}
-					else if(StringHelper2.V(key, "restrictrole"))
+					else if(StringHelper2.EqualsIgnoreCase(key, "restrictrole"))
 					{
 						RestrictRole = value;
 					}
@@ -893,15 +893,15 @@ namespace Twitter.Connector
 					{
 						argument.G = value;
 					}
-					else if(StringHelper2.V(key, "columnsize"))
+					else if(StringHelper2.EqualsIgnoreCase(key, "columnsize"))
 					{
 						argument.O = value;
 					}
-					else if(StringHelper2.V(key, "precision"))
+					else if(StringHelper2.EqualsIgnoreCase(key, "precision"))
 					{
 						argument.N = value;
 					}
-					else if(StringHelper2.V(key, "decimaldigits") || StringHelper2.V(key, "numericscale") || StringHelper2.V(key, "scale"))
+					else if(StringHelper2.EqualsIgnoreCase(key, "decimaldigits") || StringHelper2.EqualsIgnoreCase(key, "numericscale") || StringHelper2.EqualsIgnoreCase(key, "scale"))
 					{
 						argument.S = value;
 					}
@@ -981,11 +981,11 @@ namespace Twitter.Connector
 					{
 						argument.H = value;
 					}
-					else if(StringHelper2.V(key, "columnsize"))
+					else if(StringHelper2.EqualsIgnoreCase(key, "columnsize"))
 					{
 						argument.O = value;
 					}
-					else if(StringHelper2.V(key, "precision"))
+					else if(StringHelper2.EqualsIgnoreCase(key, "precision"))
 					{
 						argument.N = value;
 					}
@@ -2086,7 +2086,7 @@ namespace Twitter.Connector
 				return null;
 			}
 			IndexTable<string, string> result = new IndexTable<string, string>();
-			string[] parts = StringHelper2.E(options, ";");
+			string[] parts = StringHelper2.Split(options, ";");
 			foreach(string part in parts)
 			{
 				if(Helpers.X(part))
@@ -2097,10 +2097,10 @@ namespace Twitter.Connector
 				int equals = part.IndexOf('=');
 				if(equals > -1)
 				{
-					string key = StringHelper2.N(part, 0, equals).Trim();
+					string key = StringHelper2.Substring(part, 0, equals).Trim();
 					if(equals + 1 < part.Length)
 					{
-						value = StringHelper2.S(part, equals + 1).Trim();
+						value = StringHelper2.Substring(part, equals + 1).Trim();
 					}
 					result.V(key.ToLower(), value);
 				}

@@ -156,27 +156,22 @@ namespace Twitter.Connector
     internal static class StringHelper2
     {
         /// <summary>The parts of s between the separators.</summary>
-        public static string[] E(string s, string separator) { return StringHelper.Split(s, separator); }
+        public static string[] Split(string s, string separator) { return StringHelper.Split(s, separator); }
         /// <summary>The text of a builder from start on.</summary>
-        public static string X(TextBuilder s, int start) { return X(s.ToString(), start); }
+        public static string Substring(TextBuilder s, int start) { return Substring(s.ToString(), start); }
 
         /// <summary>The characters from start up to, not including, end.</summary>
-        public static string N(string s, int start, int end)
+        public static string Substring(string s, int start, int end)
         {
             return s.Substring(start, end - start);
         }
 
-        public static string S(string s, int start)
+        public static string Substring(string s, int start)
         {
             return s.Substring(start);
         }
 
-        public static string X(string s, int start)
-        {
-            return s.Substring(start);
-        }
-
-        public static bool V(string a, string b)
+        public static bool EqualsIgnoreCase(string a, string b)
         {
             return string.Equals(a, b, StringComparison.OrdinalIgnoreCase);
         }

@@ -167,7 +167,7 @@ namespace Twitter.Connector
 					// index 1 to 4, which gives abc; unquoted text such as numbers or true is
 					// returned as read.
 					if(text.StartsWith("\"") && text.EndsWith("\"")) {
-						value = StringHelper2.N(text, 1, text.Length - 1);
+						value = StringHelper2.Substring(text, 1, text.Length - 1);
 					}
 					else {
 						return text;

@@ -398,8 +398,8 @@ namespace Twitter.Connector{
           string value = (string)filters.q(name);
           // Filter names look like column[op], e.g. "id[>=]" gives column "id" and comparison
           // ">=".
-          string column = StringHelper2.N(name, 0, name.IndexOf('['));
-          string comparison = StringHelper2.N(name, name.IndexOf('[') + 1, name.IndexOf(']'));
+          string column = StringHelper2.Substring(name, 0, name.IndexOf('['));
+          string comparison = StringHelper2.Substring(name, name.IndexOf('[') + 1, name.IndexOf(']'));
           if (column.Equals("id")) {
             if (comparison.Equals(">") || comparison.Equals(">=")) {
               this.Request.eP("min_id", value);
@@ -416,7 +416,7 @@ namespace Twitter.Connector{
             string fullText = row.LL("full_text");
             // Keeps the text up to and including the first colon, then appends the untruncated
             // retweet text; with no colon the prefix is empty.
-            fullText = StringHelper2.N(fullText, 0, fullText.IndexOf(":") + 1) + " " + row.LL("retweeted_status_full_text");
+            fullText = StringHelper2.Substring(fullText, 0, fullText.IndexOf(":") + 1) + " " + row.LL("retweeted_status_full_text");
             row.eP("full_text", fullText);
           }
         }

@@ -230,7 +230,7 @@ namespace Twitter.Connector {
             // date conversion does not fail.
             if (column.GetDataType() == 5 && value != null && value.Length > 10) {
               //it's a date, this can break the normalization to date later when we try to serialize
-              this.Context.It(column.GetColumnName(), StringHelper2.N(value, 0, 10), 0);
+              this.Context.It(column.GetColumnName(), StringHelper2.Substring(value, 0, 10), 0);
             }
             else {
               this.Context.It(column.GetColumnName(), value, 0);

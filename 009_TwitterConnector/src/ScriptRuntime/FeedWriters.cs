@@ -62,7 +62,7 @@ namespace Twitter.Connector
                 bmu = output.h("odata:namespace");
             bmv = output.h("odata:name") ?? "";
             bmx = bmv;
-            W = StringHelper2.V(output.h("odata:entry"), "true");
+            W = StringHelper2.EqualsIgnoreCase(output.h("odata:entry"), "true");
             ReadVersion(context);
             string select = RequestInput.h("odata:select") ?? "";
             if (select.Length > 0)
