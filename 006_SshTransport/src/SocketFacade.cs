@@ -669,8 +669,8 @@ namespace SshTransport {
             this.ModeValue = CipherMode.CBC;
             this.PaddingValue = PaddingMode.None;
         }
-        public override void GenerateKey() {this.SetKey(CryptoUtil.ME(this.KeySizeValue/8));}
-        public override void GenerateIV() {this.SetIV(CryptoUtil.ME(this.BlockSizeValue/8));}
+        public override void GenerateKey() {this.SetKey(CryptoUtil.RandomBytes(this.KeySizeValue/8));}
+        public override void GenerateIV() {this.SetIV(CryptoUtil.RandomBytes(this.BlockSizeValue/8));}
 
         public override ICryptoTransform CreateDecryptor(byte[] key, byte[] iv) {return new AesDecryptor(key, iv, this.ModeValue, this.PaddingValue, this.FeedbackSizeValue);}
 

@@ -549,18 +549,18 @@ namespace SshTransport {
 			Log("Sending ECDH key exchange initialization request.");
 			try {
 				SshPacket packet=SshTransportBase.CreatePacket(30);
-				CurveHelper curve=(CurveHelper)CryptoUtil.z("ecdh");
+				CurveHelper curve=(CurveHelper)CryptoUtil.CreateKeyPairGenerator("ecdh");
 				if(KeyExchangeAlgorithm.Equals("ecdh-sha2-nistp256")) {
 					curve.H(0);
-					ExchangeHashAlgorithm=CryptoUtil.V("SHA256");
+					ExchangeHashAlgorithm=CryptoUtil.CreateHash("SHA256");
 				}
 				else if(KeyExchangeAlgorithm.Equals("ecdh-sha2-nistp384")) {
 					curve.H(1);
-					ExchangeHashAlgorithm=CryptoUtil.V("SHA384");
+					ExchangeHashAlgorithm=CryptoUtil.CreateHash("SHA384");
 				}
 				else if(KeyExchangeAlgorithm.Equals("ecdh-sha2-nistp521")) {
 					curve.H(2);
-					ExchangeHashAlgorithm=CryptoUtil.V("SHA512");
+					ExchangeHashAlgorithm=CryptoUtil.CreateHash("SHA512");
 				}
 				base.EcdsaKey=curve.xM(true);
 				DhE=new BigNumber(base.EcdsaKey.K(false));
@@ -577,10 +577,10 @@ namespace SshTransport {
 			int primeBits=DhPrime.K();
 			try {
 				if(KeyExchangeAlgorithm.Equals(AlgorithmNames.KexGroupExchangeSha256)) {
-					ExchangeHashAlgorithm=CryptoUtil.V("SHA256");
+					ExchangeHashAlgorithm=CryptoUtil.CreateHash("SHA256");
 				}
 				else {
-					ExchangeHashAlgorithm=CryptoUtil.V("SHA1");
+					ExchangeHashAlgorithm=CryptoUtil.CreateHash("SHA1");
 				}
 			}
 			catch(System.Security.Cryptography.CryptographicException ex) {
@@ -588,7 +588,7 @@ namespace SshTransport {
 					SshException.GetMessage(ex);
 				throw new SshException(1034,message);
 			}
-			SetDhPrivateKey(new BigNumber(CryptoUtil.ME(primeBits/8)));
+			SetDhPrivateKey(new BigNumber(CryptoUtil.RandomBytes(primeBits/8)));
 			Log("Sending Diffie-Hellman group exchange init message. "+
 				"Server selected safe prime with order of "+
 				primeBits+" bits.");
@@ -1222,7 +1222,7 @@ namespace SshTransport {
 					byte[] signature=keyReader.ReadBinaryString();
 					string hashName=ByteUtil.EqualsIgnoreCase(signatureType,"rsa-sha2-512")?"SHA512":
 						ByteUtil.EqualsIgnoreCase(signatureType,"rsa-sha2-256")?"SHA256":"SHA1";
-					if(!CryptoUtil.S(
+					if(!CryptoUtil.Verify(
 							(object)new System.Security.Cryptography.
 							RSAParameters() {
 								Exponent=caExponent,Modulus=caModulus

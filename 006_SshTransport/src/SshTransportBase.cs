@@ -1086,7 +1086,7 @@ namespace SshTransport
 					{
 						packet.O(5, payloadLength - 5, output, 5);
 					}
-					CryptoUtil.U(output, totalLength - paddingLength - 16, paddingLength);
+					CryptoUtil.FillRandom(output, totalLength - paddingLength - 16, paddingLength);
 					((PacketCipher) outgoingCipher).ProcessPacket(OutgoingNonce, output, 0, output.Length, output, 0);
 				}
 				else
@@ -1104,7 +1104,7 @@ namespace SshTransport
 					{
 						packet.O(5, payloadLength - 5, output, 5);
 					}
-					CryptoUtil.U(output, totalLength - paddingLength, paddingLength);
+					CryptoUtil.FillRandom(output, totalLength - paddingLength, paddingLength);
 					if (outgoingMac != null)
 					{
 						outgoingMac.Initialize();
@@ -1112,7 +1112,7 @@ namespace SshTransport
 						outgoingMac.TransformBlock(sequenceBytes, 0, sequenceBytes.Length, sequenceBytes, 0);
 						outgoingMac.TransformBlock(output, 0, totalLength, output, 0);
 						outgoingMac.TransformFinalBlock(new byte[0], 0, 0);
-						BufferCopy.Copy(CryptoUtil.K(outgoingMac), 0, output, totalLength, outgoingMacLength);
+						BufferCopy.Copy(CryptoUtil.GetHash(outgoingMac), 0, output, totalLength, outgoingMacLength);
 					}
 					if (outgoingCipher != null)
 					{
@@ -1328,7 +1328,7 @@ namespace SshTransport
 					signature = ecSignature.j();
 				}
 			}
-			verified = CryptoUtil.S(keyParameters, signature, data, hashName);
+			verified = CryptoUtil.Verify(keyParameters, signature, data, hashName);
 			return verified;
 		}
 
@@ -1545,7 +1545,7 @@ namespace SshTransport
 						hashName = "SHA512";
 						algorithm = "rsa-sha2-512";
 					}
-					signature = CryptoUtil.l(keyParameters, data, hashName);
+					signature = CryptoUtil.Sign(keyParameters, data, hashName);
 
 					if ((keyParameters is EcdsaKey) && !CurveHelper.aS((EcdsaKey) keyParameters))
 					{
@@ -1553,8 +1553,8 @@ namespace SshTransport
 						ecWriter = new SshPacket();
 
 						half = signature.Length / 2;
-						ecWriter.WriteBinaryString(CryptoUtil.MK(ByteUtil.CopyRange(signature, 0, half)));
-						ecWriter.WriteBinaryString(CryptoUtil.MK(ByteUtil.CopyRange(signature, half, half)));
+						ecWriter.WriteBinaryString(CryptoUtil.ToMpint(ByteUtil.CopyRange(signature, 0, half)));
+						ecWriter.WriteBinaryString(CryptoUtil.ToMpint(ByteUtil.CopyRange(signature, half, half)));
 						signature = ecWriter.O();
 					}
 				}
@@ -2050,7 +2050,7 @@ namespace SshTransport
 					DhPrime = new BigNumber("FFFFFFFFFFFFFFFFC90FDAA22168C234C4C6628B80DC1CD129024E088A67CC74020BBEA63B139B22514A08798E3404DDEF9519B3CD3A431B302B0A6DF25F14374FE1356D6D51C245E485B576625E7EC6F44C42E9A637ED6B0BFF5CB6F406B7EDEE386BFB5A899FA5AE9F24117C4B1FE649286651ECE65381FFFFFFFFFFFFFFFF", 16);
 					DhGenerator = new BigNumber("2", 10);
 					bits = 1024;
-					this.ExchangeHashAlgorithm = CryptoUtil.V("SHA1");
+					this.ExchangeHashAlgorithm = CryptoUtil.CreateHash("SHA1");
 				}
 				else if (KeyExchangeAlgorithm.Equals(AlgorithmNames.KexGroup14Sha1))
 				{
@@ -2058,7 +2058,7 @@ namespace SshTransport
 					DhPrime = new BigNumber("FFFFFFFFFFFFFFFFC90FDAA22168C234C4C6628B80DC1CD129024E088A67CC74020BBEA63B139B22514A08798E3404DDEF9519B3CD3A431B302B0A6DF25F14374FE1356D6D51C245E485B576625E7EC6F44C42E9A637ED6B0BFF5CB6F406B7EDEE386BFB5A899FA5AE9F24117C4B1FE649286651ECE45B3DC2007CB8A163BF0598DA48361C55D39A69163FA8FD24CF5F83655D23DCA3AD961C62F356208552BB9ED529077096966D670C354E4ABC9804F1746C08CA18217C32905E462E36CE3BE39E772C180E86039B2783A2EC07A28FB5C55DF06F4C52C9DE2BCBF6955817183995497CEA956AE515D2261898FA051015728E5A8AACAA68FFFFFFFFFFFFFFFF", 16);
 					DhGenerator = new BigNumber("2", 10);
 					bits = 2048;
-					this.ExchangeHashAlgorithm = CryptoUtil.V("SHA1");
+					this.ExchangeHashAlgorithm = CryptoUtil.CreateHash("SHA1");
 				}
 				else if (KeyExchangeAlgorithm.Equals(AlgorithmNames.KexGroup14Sha256))
 				{
@@ -2066,7 +2066,7 @@ namespace SshTransport
 					DhPrime = new BigNumber("FFFFFFFFFFFFFFFFC90FDAA22168C234C4C6628B80DC1CD129024E088A67CC74020BBEA63B139B22514A08798E3404DDEF9519B3CD3A431B302B0A6DF25F14374FE1356D6D51C245E485B576625E7EC6F44C42E9A637ED6B0BFF5CB6F406B7EDEE386BFB5A899FA5AE9F24117C4B1FE649286651ECE45B3DC2007CB8A163BF0598DA48361C55D39A69163FA8FD24CF5F83655D23DCA3AD961C62F356208552BB9ED529077096966D670C354E4ABC9804F1746C08CA18217C32905E462E36CE3BE39E772C180E86039B2783A2EC07A28FB5C55DF06F4C52C9DE2BCBF6955817183995497CEA956AE515D2261898FA051015728E5A8AACAA68FFFFFFFFFFFFFFFF", 16);
 					DhGenerator = new BigNumber("2", 10);
 					bits = 2048;
-					this.ExchangeHashAlgorithm = CryptoUtil.V("SHA256");
+					this.ExchangeHashAlgorithm = CryptoUtil.CreateHash("SHA256");
 				}
 				else if (KeyExchangeAlgorithm.Equals(AlgorithmNames.KexGroup16Sha512))
 				{
@@ -2074,7 +2074,7 @@ namespace SshTransport
 					DhPrime = new BigNumber("FFFFFFFFFFFFFFFFC90FDAA22168C234C4C6628B80DC1CD129024E088A67CC74020BBEA63B139B22514A08798E3404DDEF9519B3CD3A431B302B0A6DF25F14374FE1356D6D51C245E485B576625E7EC6F44C42E9A637ED6B0BFF5CB6F406B7EDEE386BFB5A899FA5AE9F24117C4B1FE649286651ECE45B3DC2007CB8A163BF0598DA48361C55D39A69163FA8FD24CF5F83655D23DCA3AD961C62F356208552BB9ED529077096966D670C354E4ABC9804F1746C08CA18217C32905E462E36CE3BE39E772C180E86039B2783A2EC07A28FB5C55DF06F4C52C9DE2BCBF6955817183995497CEA956AE515D2261898FA051015728E5A8AAAC42DAD33170D04507A33A85521ABDF1CBA64ECFB850458DBEF0A8AEA71575D060C7DB3970F85A6E1E4C7ABF5AE8CDB0933D71E8C94E04A25619DCEE3D2261AD2EE6BF12FFA06D98A0864D87602733EC86A64521F2B18177B200CBBE117577A615D6C770988C0BAD946E208E24FA074E5AB3143DB5BFCE0FD108E4B82D120A92108011A723C12A787E6D788719A10BDBA5B2699C327186AF4E23C1A946834B6150BDA2583E9CA2AD44CE8DBBBC2DB04DE8EF92E8EFC141FBECAA6287C59474E6BC05D99B2964FA090C3A2233BA186515BE7ED1F612970CEE2D7AFB81BDD762170481CD0069127D5B05AA993B4EA988D8FDDC186FFB7DC90A6C08F4DF435C934063199FFFFFFFFFFFFFFFF", 16);
 					DhGenerator = new BigNumber("2", 10);
 					bits = 4096;
-					this.ExchangeHashAlgorithm = CryptoUtil.V("SHA512");
+					this.ExchangeHashAlgorithm = CryptoUtil.CreateHash("SHA512");
 				}
 				else if (KeyExchangeAlgorithm.Equals(AlgorithmNames.KexGroup18Sha512))
 				{
@@ -2082,7 +2082,7 @@ namespace SshTransport
 					DhPrime = new BigNumber("FFFFFFFFFFFFFFFFC90FDAA22168C234C4C6628B80DC1CD129024E088A67CC74020BBEA63B139B22514A08798E3404DDEF9519B3CD3A431B302B0A6DF25F14374FE1356D6D51C245E485B576625E7EC6F44C42E9A637ED6B0BFF5CB6F406B7EDEE386BFB5A899FA5AE9F24117C4B1FE649286651ECE45B3DC2007CB8A163BF0598DA48361C55D39A69163FA8FD24CF5F83655D23DCA3AD961C62F356208552BB9ED529077096966D670C354E4ABC9804F1746C08CA18217C32905E462E36CE3BE39E772C180E86039B2783A2EC07A28FB5C55DF06F4C52C9DE2BCBF6955817183995497CEA956AE515D2261898FA051015728E5A8AAAC42DAD33170D04507A33A85521ABDF1CBA64ECFB850458DBEF0A8AEA71575D060C7DB3970F85A6E1E4C7ABF5AE8CDB0933D71E8C94E04A25619DCEE3D2261AD2EE6BF12FFA06D98A0864D87602733EC86A64521F2B18177B200CBBE117577A615D6C770988C0BAD946E208E24FA074E5AB3143DB5BFCE0FD108E4B82D120A92108011A723C12A787E6D788719A10BDBA5B2699C327186AF4E23C1A946834B6150BDA2583E9CA2AD44CE8DBBBC2DB04DE8EF92E8EFC141FBECAA6287C59474E6BC05D99B2964FA090C3A2233BA186515BE7ED1F612970CEE2D7AFB81BDD762170481CD0069127D5B05AA993B4EA988D8FDDC186FFB7DC90A6C08F4DF435C93402849236C3FAB4D27C7026C1D4DCB2602646DEC9751E763DBA37BDF8FF9406AD9E530EE5DB382F413001AEB06A53ED9027D831179727B0865A8918DA3EDBEBCF9B14ED44CE6CBACED4BB1BDB7F1447E6CC254B332051512BD7AF426FB8F401378CD2BF5983CA01C64B92ECF032EA15D1721D03F482D7CE6E74FEF6D55E702F46980C82B5A84031900B1C9E59E7C97FBEC7E8F323A97A7E36CC88BE0F1D45B7FF585AC54BD407B22B4154AACC8F6D7EBF48E1D814CC5ED20F8037E0A79715EEF29BE32806A1D58BB7C5DA76F550AA3D8A1FBFF0EB19CCB1A313D55CDA56C9EC2EF29632387FE8D76E3C0468043E8F663F4860EE12BF2D5B0B7474D6E694F91E6DBE115974A3926F12FEE5E438777CB6A932DF8CD8BEC4D073B931BA3BC832B68D9DD300741FA7BF8AFC47ED2576F6936BA424663AAB639C5AE4F5683423B4742BF1C978238F16CBE39D652DE3FDB8BEFC848AD922222E04A4037C0713EB57A81A23F0C73473FC646CEA306B4BCBC8862F8385DDFA9D4B7FA2C087E879683303ED5BDD3A062B3CF5B3A278A66D2A13F83F44F82DDF310EE074AB6A364597E899A0255DC164F31CC50846851DF9AB48195DED7EA1B1D510BD7EE74D73FAF36BC31ECFA268359046F4EB879F924009438B481C6CD7889A002ED5EE382BC9190DA6FC026E479558E4475677E9AA9E3050E2765694DFC81F56E880B96E7160C980DD98EDD3DFFFFFFFFFFFFFFFFF", 16);
 					DhGenerator = new BigNumber("2", 10);
 					bits = 8192;
-					this.ExchangeHashAlgorithm = CryptoUtil.V("SHA512");
+					this.ExchangeHashAlgorithm = CryptoUtil.CreateHash("SHA512");
 				}
 			}
 			catch (System.Security.Cryptography.CryptographicException cryptoError)
@@ -2091,7 +2091,7 @@ namespace SshTransport
 				throw new SshException(1006, message);
 			}
 
-			this.SetDhPrivateKey(new BigNumber(CryptoUtil.ME(bits / 8)));
+			this.SetDhPrivateKey(new BigNumber(CryptoUtil.RandomBytes(bits / 8)));
 		}
 
 		/// <summary>
@@ -2397,7 +2397,7 @@ namespace SshTransport
 			{
 				OutgoingNonce = null;
 				outgoingCipher = CreateCipherTransform(cipherName, 1, key, iv);
-				outgoingBlockSize = CryptoUtil.i(outgoingCipher);
+				outgoingBlockSize = CryptoUtil.GetInputBlockSize(outgoingCipher);
 
 				if (cipherName.Equals("arcfour128") || cipherName.Equals("arcfour256"))
 				{
@@ -2435,7 +2435,7 @@ namespace SshTransport
 					{
 						try
 						{
-							outgoingMac = CryptoUtil.hd(macAlgorithm, true);
+							outgoingMac = CryptoUtil.CreateManagedHmac(macAlgorithm, true);
 						}
 						catch (Exception)
 						{
@@ -2443,10 +2443,10 @@ namespace SshTransport
 					}
 					if (outgoingMac == null)
 					{
-						outgoingMac = CryptoUtil.b(macAlgorithm);
+						outgoingMac = CryptoUtil.CreateHmac(macAlgorithm);
 					}
-					CryptoUtil.hk(outgoingMac, macKey);
-					outgoingMacLength = CryptoUtil.w((System.Security.Cryptography.HashAlgorithm) outgoingMac);
+					CryptoUtil.SetKey(outgoingMac, macKey);
+					outgoingMacLength = CryptoUtil.GetHashSize((System.Security.Cryptography.HashAlgorithm) outgoingMac);
 					truncated = macName.IndexOf("-96");
 					if (truncated > -1)
 					{
@@ -2526,7 +2526,7 @@ namespace SshTransport
 					{
 						try
 						{
-							algorithm = CryptoUtil.hw(cipherName, true);
+							algorithm = CryptoUtil.CreateManagedCipher(cipherName, true);
 						}
 						catch (Exception error)
 						{
@@ -2535,9 +2535,9 @@ namespace SshTransport
 					}
 					if (algorithm == null)
 					{
-						algorithm = CryptoUtil.l(cipherName);
+						algorithm = CryptoUtil.CreateCipher(cipherName);
 					}
-					CryptoUtil.f(algorithm, System.Security.Cryptography.CipherMode.ECB);
+					CryptoUtil.SetMode(algorithm, System.Security.Cryptography.CipherMode.ECB);
 					transformIv = null;
 					counterMode = true;
 				}
@@ -2547,7 +2547,7 @@ namespace SshTransport
 					{
 						try
 						{
-							algorithm = CryptoUtil.hw(cipherName, true);
+							algorithm = CryptoUtil.CreateManagedCipher(cipherName, true);
 						}
 						catch (Exception error)
 						{
@@ -2556,11 +2556,11 @@ namespace SshTransport
 					}
 					if (algorithm == null)
 					{
-						algorithm = CryptoUtil.l(cipherName);
+						algorithm = CryptoUtil.CreateCipher(cipherName);
 					}
-					CryptoUtil.f(algorithm, System.Security.Cryptography.CipherMode.CBC);
+					CryptoUtil.SetMode(algorithm, System.Security.Cryptography.CipherMode.CBC);
 				}
-				CryptoUtil.X(algorithm, System.Security.Cryptography.PaddingMode.None);
+				CryptoUtil.SetPadding(algorithm, System.Security.Cryptography.PaddingMode.None);
 				// switch between encryption & decryption streams
 				if (direction == 0)
 				{
@@ -2604,7 +2604,7 @@ namespace SshTransport
 			{
 				IncomingNonce = null;
 				incomingCipher = CreateCipherTransform(cipherName, 0, key, iv);
-				incomingBlockSize = CryptoUtil.i(incomingCipher);
+				incomingBlockSize = CryptoUtil.GetInputBlockSize(incomingCipher);
 
 				if (cipherName.Equals("arcfour128") || cipherName.Equals("arcfour256"))
 				{
@@ -2643,7 +2643,7 @@ namespace SshTransport
 					{
 						try
 						{
-							incomingMac = CryptoUtil.hd(macAlgorithm, true);
+							incomingMac = CryptoUtil.CreateManagedHmac(macAlgorithm, true);
 						}
 						catch (Exception)
 						{
@@ -2651,10 +2651,10 @@ namespace SshTransport
 					}
 					if (incomingMac == null)
 					{
-						incomingMac = CryptoUtil.b(macAlgorithm);
+						incomingMac = CryptoUtil.CreateHmac(macAlgorithm);
 					}
-					CryptoUtil.hk(incomingMac, macKey);
-					incomingMacLength = CryptoUtil.w((System.Security.Cryptography.HashAlgorithm) incomingMac);
+					CryptoUtil.SetKey(incomingMac, macKey);
+					incomingMacLength = CryptoUtil.GetHashSize((System.Security.Cryptography.HashAlgorithm) incomingMac);
 					truncated = macName.IndexOf("-96");
 					if (truncated > -1)
 					{
@@ -3697,7 +3697,7 @@ namespace SshTransport
 							incomingMac.TransformBlock(sequenceBytes, 0, sequenceBytes.Length, sequenceBytes, 0);
 							incomingMac.TransformBlock(inBuffer, 0, inPacketLength, inBuffer, 0);
 							incomingMac.TransformFinalBlock(SshConstants.k, 0, 0);
-							mac = CryptoUtil.K(incomingMac);
+							mac = CryptoUtil.GetHash(incomingMac);
 							for (int index = 0; index < incomingMacLength; index++)
 							{
 								if (mac[index] != inMac[index])

@@ -136,7 +136,7 @@ namespace SshTransport
 	internal static partial class CryptoUtil
 	{
 		/// <summary>Random bytes from the framework's generator.</summary>
-		public static byte[] ME(int count)
+		public static byte[] RandomBytes(int count)
 		{
 			byte[] result = new byte[count];
 			using (var rng = System.Security.Cryptography.RandomNumberGenerator.Create()) rng.GetBytes(result);

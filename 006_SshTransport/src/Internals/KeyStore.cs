@@ -785,7 +785,7 @@ namespace SshTransport
 	/// <summary>The framework's hash and cipher objects by name.</summary>
 	internal static class CryptoApi
 	{
-		public static HashAlgorithm CreateHash(string name) { return CryptoUtil.V(name.ToUpperInvariant()); }
+		public static HashAlgorithm CreateHash(string name) { return CryptoUtil.CreateHash(name.ToUpperInvariant()); }
 
 		public static byte[] GetHash(HashAlgorithm hash) { return hash.Hash; }
 
@@ -940,7 +940,7 @@ namespace SshTransport
 			return match.Success() ? Convert.FromBase64String(match.Group(9)) : DecodeBase64(data);
 		}
 
-		public static string ComputeHash(string name, byte[] data) { return Org.BouncyCastle.Utilities.Encoders.Hex.ToHexString(CryptoUtil.V(name).ComputeHash(data)); }
+		public static string ComputeHash(string name, byte[] data) { return Org.BouncyCastle.Utilities.Encoders.Hex.ToHexString(CryptoUtil.CreateHash(name).ComputeHash(data)); }
 
 		public static string NormalizeName(string name) { return name == null ? "" : Regex.Replace(name, @"\s*([,=+])\s*", "$1"); }
 

@@ -12,7 +12,7 @@ namespace SshTransport
 	internal static partial class CryptoUtil
 	{
 		/// <summary>A hash algorithm by name (SHA1, SHA256, SHA384, SHA512, MD5).</summary>
-		public static HashAlgorithm V(string name)
+		public static HashAlgorithm CreateHash(string name)
 		{
 			HashAlgorithm hash = (HashAlgorithm)CryptoConfig.CreateFromName(name);
 			if (hash == null) throw new CryptographicException("Unknown hash algorithm: " + name);
@@ -20,7 +20,7 @@ namespace SshTransport
 		}
 
 		/// <summary>An HMAC by its SSH name without dashes (hmacsha1, hmacmd5, hmacsha256, hmacsha512, hmacripemd160).</summary>
-		public static KeyedHashAlgorithm b(string name)
+		public static KeyedHashAlgorithm CreateHmac(string name)
 		{
 			switch (name.ToLowerInvariant())
 			{
@@ -35,17 +35,17 @@ namespace SshTransport
 		}
 
 		/// <summary>The managed implementation of an HMAC (the framework's are managed).</summary>
-		public static KeyedHashAlgorithm hd(string name, bool managed) { return b(name); }
+		public static KeyedHashAlgorithm CreateManagedHmac(string name, bool managed) { return CreateHmac(name); }
 
-		public static void hk(KeyedHashAlgorithm mac, byte[] key) { mac.Key = key; }
-		public static int w(HashAlgorithm hash) { return hash.HashSize; }
-		public static byte[] K(KeyedHashAlgorithm mac) { return mac.Hash; }
+		public static void SetKey(KeyedHashAlgorithm mac, byte[] key) { mac.Key = key; }
+		public static int GetHashSize(HashAlgorithm hash) { return hash.HashSize; }
+		public static byte[] GetHash(KeyedHashAlgorithm mac) { return mac.Hash; }
 
 		/// <summary>
 		/// A block cipher by its SSH name without the mode (aes128, aes192, aes256, 3des) or with it
 		/// (aes256-cbc, 3des-cbc).
 		/// </summary>
-		public static SymmetricAlgorithm l(string name)
+		public static SymmetricAlgorithm CreateCipher(string name)
 		{
 			string cipher = name.EndsWith("-cbc") ? name.Substring(0, name.Length - 4) : name;
 			if (cipher.StartsWith("aes"))
@@ -59,30 +59,30 @@ namespace SshTransport
 		}
 
 		/// <summary>The managed implementation of a block cipher.</summary>
-		public static SymmetricAlgorithm hw(string name, bool managed) { return l(name); }
+		public static SymmetricAlgorithm CreateManagedCipher(string name, bool managed) { return CreateCipher(name); }
 
-		public static void f(SymmetricAlgorithm algorithm, CipherMode mode) { algorithm.Mode = mode; }
-		public static void X(SymmetricAlgorithm algorithm, PaddingMode padding) { algorithm.Padding = padding; }
-		public static int i(ICryptoTransform transform) { return transform.InputBlockSize; }
+		public static void SetMode(SymmetricAlgorithm algorithm, CipherMode mode) { algorithm.Mode = mode; }
+		public static void SetPadding(SymmetricAlgorithm algorithm, PaddingMode padding) { algorithm.Padding = padding; }
+		public static int GetInputBlockSize(ICryptoTransform transform) { return transform.InputBlockSize; }
 
 		/// <summary>Fills a range with random bytes.</summary>
-		public static void U(byte[] data, int offset, int count)
+		public static void FillRandom(byte[] data, int offset, int count)
 		{
-			byte[] random = ME(count);
+			byte[] random = RandomBytes(count);
 			Array.Copy(random, 0, data, offset, count);
 		}
 
 		/// <summary>Unsigned big-endian bytes as an mpint body (a leading zero when the top bit is set).</summary>
-		public static byte[] MK(byte[] unsigned) { return new BigNumber(1, unsigned).P(); }
+		public static byte[] ToMpint(byte[] unsigned) { return new BigNumber(1, unsigned).P(); }
 
 		/// <summary>The key-pair generator of the ECDH key exchange.</summary>
-		public static object z(string kind) { return new CurveHelper(); }
+		public static object CreateKeyPairGenerator(string kind) { return new CurveHelper(); }
 
 		/// <summary>
 		/// Checks a signature with the key's parameters: RSA (PKCS#1 v1.5 with the named hash), DSA
 		/// (SHA-1, r || s), ECDSA (r || s, the curve's hash) or Ed25519 (no hash name).
 		/// </summary>
-		public static bool S(object keyParameters, byte[] signature, byte[] data, string hashName)
+		public static bool Verify(object keyParameters, byte[] signature, byte[] data, string hashName)
 		{
 			if (keyParameters is RSAParameters)
 			{
@@ -109,8 +109,8 @@ namespace SshTransport
 			throw new SshException(1031, "Unknown key type.");
 		}
 
-		/// <summary>Signs the data with the key's private parameters (as S checks).</summary>
-		public static byte[] l(object keyParameters, byte[] data, string hashName)
+		/// <summary>Signs the data with the key's private parameters (as Verify checks).</summary>
+		public static byte[] Sign(object keyParameters, byte[] data, string hashName)
 		{
 			if (keyParameters is RSAParameters)
 			{

@@ -73,7 +73,7 @@ namespace SshTransport
 		public void WriteBinaryString(byte[] bytes) { j(bytes, 0, bytes.Length); }
 		public void X(string text, string encoding) { WriteBinaryString(Encoding.GetEncoding(encoding).GetBytes(text ?? "")); }
 		public void WriteString(string text) { X(text, "UTF-8"); }
-		public void WriteRandomBytes(int count) { r(CryptoUtil.ME(count)); }
+		public void WriteRandomBytes(int count) { r(CryptoUtil.RandomBytes(count)); }
 
 		// reading
 

@@ -105,7 +105,7 @@ namespace SshTransport
 
 		public override ICryptoTransform CreateEncryptor(byte[] key, byte[] iv) { return new Transform(key); }
 		public override ICryptoTransform CreateDecryptor(byte[] key, byte[] iv) { return new Transform(key); }
-		public override void GenerateKey() { KeyValue = CryptoUtil.ME(KeySizeValue / 8); }
+		public override void GenerateKey() { KeyValue = CryptoUtil.RandomBytes(KeySizeValue / 8); }
 		public override void GenerateIV() { IVValue = new byte[0]; }
 
 		private sealed class Transform : ICryptoTransform
@@ -153,8 +153,8 @@ namespace SshTransport
 
 		public override ICryptoTransform CreateEncryptor(byte[] key, byte[] iv) { return new AeadEncryptor(key); }
 		public override ICryptoTransform CreateDecryptor(byte[] key, byte[] iv) { return new AeadDecryptor(key); }
-		public override void GenerateKey() { KeyValue = CryptoUtil.ME(KeySizeValue / 8); }
-		public override void GenerateIV() { IVValue = CryptoUtil.ME(12); }
+		public override void GenerateKey() { KeyValue = CryptoUtil.RandomBytes(KeySizeValue / 8); }
+		public override void GenerateIV() { IVValue = CryptoUtil.RandomBytes(12); }
 
 		internal abstract class AeadTransform : ICryptoTransform
 		{

@@ -291,7 +291,7 @@ namespace SshTransport
 	{
 		private byte[] salt, encryptionKey, authenticationKey, verifier;
 
-		public void P(byte[] password, AesKeySpec spec) { Derive(password, spec, CryptoUtil.ME(spec.SaltLength)); }
+		public void P(byte[] password, AesKeySpec spec) { Derive(password, spec, CryptoUtil.RandomBytes(spec.SaltLength)); }
 
 		public void Derive(byte[] password, AesKeySpec spec, byte[] salt)
 		{
