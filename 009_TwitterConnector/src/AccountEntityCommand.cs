@@ -50,10 +50,10 @@ internal class AccountEntityCommand: TwitterConnectorBase, ICommand, IResumable
       ItemBag parameters = new ItemBag();
       // Calls ToLower on the value directly, so an unset includedeleted input has to come back as
       // a string and not null.
-      parameters.E("with_deleted",Connection.WQ("includedeleted").ToLower());
+      parameters.Add("with_deleted",Connection.WQ("includedeleted").ToLower());
       if(!StringHelper.IsNullOrEmpty(Connection.WQ("nextpagetoken")))
         {
-        parameters.E("cursor",Connection.WQ("nextpagetoken"));
+        parameters.Add("cursor",Connection.WQ("nextpagetoken"));
         }
       RequestInfo request = new RequestInfo(input);
       RequestBuilder builder = new RequestBuilder(request);

@@ -129,22 +129,22 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
         }
       entityIds = current.ToString();
       }
-      requestParams.E("entity_ids", entityIds);
-      requestParams.E("entity", entity);
+      requestParams.Add("entity_ids", entityIds);
+      requestParams.Add("entity", entity);
       // Must run before GetMetricGroups, because StatusSchema also writes start_time and end_time
       // into requestParams.
       DateTimeValue startTime = StatusSchema(timezone);
-      requestParams.E("granularity", granularity);
-      requestParams.E("metric_groups", GetMetricGroups(entity, startTime));
-      requestParams.E("placement", Connection.WQ("placement"));
+      requestParams.Add("granularity", granularity);
+      requestParams.Add("metric_groups", GetMetricGroups(entity, startTime));
+      requestParams.Add("placement", Connection.WQ("placement"));
       RequestInfo request = new RequestInfo(input);
       RequestBuilder builder = new RequestBuilder(request);
       string response = ExecuteRequest(builder,request,input,"GET",url,requestParams,null);
       ItemBag mappings = new ItemBag();
-      mappings.E("/json/request/params/start_time","start_time");
-      mappings.E("/json/request/params/end_time","end_time");
-      mappings.E("/json/request/params/entity","entitytype");
-      mappings.E("/json/request/params/placement","placement");
+      mappings.Add("/json/request/params/start_time","start_time");
+      mappings.Add("/json/request/params/end_time","end_time");
+      mappings.Add("/json/request/params/entity","entitytype");
+      mappings.Add("/json/request/params/placement","placement");
       RunQuery(response, "/json/data", builder.j(), this, mappings);
       // Clears the current row so that stale values from the last parsed record do not leak into
       // the emitted rows.
@@ -214,8 +214,8 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
         startTime = DateTimeValue.l(startTime.M(),timezone);
         endTime = DateTimeValue.l(endTime.M(),timezone);
         }
-      requestParams.E("start_time",startTime.Ax(timeFormat));
-      requestParams.E("end_time",endTime.Ax(timeFormat));
+      requestParams.Add("start_time",startTime.Ax(timeFormat));
+      requestParams.Add("end_time",endTime.Ax(timeFormat));
       return result = startTime;
       }
     /// <summary>
@@ -278,7 +278,7 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
           if(!StringHelper.IsNullOrEmpty(raw))
             {
             string[] parts = StringHelper.Split(current.LL(name),",");
-            values.E(name,parts);
+            values.Add(name,parts);
             current.LH(name);
             // rowCount is set from the first non-empty metric on the first record and then kept
             // for later records. All series are expected to have the same length, and a shorter
@@ -296,7 +296,7 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
           for(int i = 0; i < names.Length; i++)
             {
             string name = names[i];
-            string[] parts = (string[])values.q(name);
+            string[] parts = (string[])values.Get(name);
             if(parts != null)
               context.yL(name,parts[index]);
             }
@@ -332,9 +332,9 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
     private void AddEntityColumns(IOperationContext context)
       {
       context.yL("AccountId",accountId);
-      context.yL("Entity",(string)requestParams.q("entity"));
-      context.yL("Placement",(string)requestParams.q("placement"));
-      context.yL("Granularity",(string)requestParams.q("granularity"));
+      context.yL("Entity",(string)requestParams.Get("entity"));
+      context.yL("Placement",(string)requestParams.Get("placement"));
+      context.yL("Granularity",(string)requestParams.Get("granularity"));
       }
 
     private void StoreRow()

@@ -50,15 +50,15 @@ internal class AudienceInsightsCommand: TwitterConnectorBase, ICommand, IResumab
       queryPairs.Add(new string[]{"accountid",accountId});
       queryPairs.Add(new string[]{"audiencetype",audienceType});
       ItemBag parameters = new ItemBag();
-      parameters.E("audience_type",audienceType);
+      parameters.Add("audience_type",audienceType);
       // The ORGANIC audience type requires both a value and an interaction type. Other types send
       // only audience_type.
       if(StringHelper.EqualsIgnoreCase(audienceType,"ORGANIC"))
         {
         if(!StringHelper.IsNullOrEmpty(audienceValue) && !StringHelper.IsNullOrEmpty(interactionType))
           {
-          parameters.E("audience_value",audienceValue);
-          parameters.E("interaction_type",interactionType);
+          parameters.Add("audience_value",audienceValue);
+          parameters.Add("interaction_type",interactionType);
           queryPairs.Add(new string[]{"audiencevalue",audienceValue});
           queryPairs.Add(new string[]{"interactiontype",interactionType});
           }

@@ -30,7 +30,7 @@ namespace Twitter.Connector
                     }
                     string paramType = MT.A;
 
-                    bna.E(param.ToLower(), new ODataFeedWriter.FeedColumn(paramValue, paramType));
+                    bna.Add(param.ToLower(), new ODataFeedWriter.FeedColumn(paramValue, paramType));
                 }
             }
         }

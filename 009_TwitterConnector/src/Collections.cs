@@ -15,28 +15,18 @@ namespace Twitter.Connector
         private readonly Dictionary<string, object> values = new Dictionary<string, object>();
 
         /// <summary>Puts a value; an existing key keeps its place and gets the new value.</summary>
-        public void E(string key, object value)
+        public void Add(string key, object value)
         {
             if (!values.ContainsKey(key))
                 keys.Add(key);
             values[key] = value;
         }
 
-        public void Add(string key, object value)
-        {
-            E(key, value);
-        }
-
         /// <summary>The value for key, or null.</summary>
-        public object q(string key)
+        public object Get(string key)
         {
             object value;
             return values.TryGetValue(key, out value) ? value : null;
-        }
-
-        public object Get(string key)
-        {
-            return q(key);
         }
 
         public bool ContainsKey(string key)
@@ -57,13 +47,13 @@ namespace Twitter.Connector
         }
 
         /// <summary>The number of keys.</summary>
-        public int M()
+        public int Count()
         {
             return keys.Count;
         }
 
         /// <summary>A cursor over a snapshot of the keys.</summary>
-        public Cursor C()
+        public Cursor GetCursor()
         {
             return new Cursor(keys.ToArray());
         }

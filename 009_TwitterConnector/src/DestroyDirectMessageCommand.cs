@@ -42,7 +42,7 @@ internal class DestroyDirectMessageCommand: TwitterConnectorBase, ICommand
       string id = StringHelper.StripBrackets(Connection.WQ("id").Trim());
       string url = "https://api.twitter.com/1.1/direct_messages/events/destroy.json";
       ItemBag parameters = new ItemBag();
-      parameters.E("id",id);
+      parameters.Add("id",id);
       RequestInfo request = new RequestInfo(input);
       RequestBuilder builder = new RequestBuilder(request);
       ExecuteRequest(builder,request,input,"DELETE",url,parameters,null);

@@ -50,17 +50,17 @@ namespace Twitter.Connector
 			Prefixes = new ValueStack();
 			Prefixes.l(null);
 			Item input = EnsureItem("_input");
-			this.GetItems().E("_input", input);
+			this.GetItems().Add("_input", input);
 			Item meta = EnsureItem("_meta");
 			Item output = EnsureItem("_output");
 			output.Ly(input);
-			this.GetItems().E("_output", output);
+			this.GetItems().Add("_output", output);
 			PushInput(output);
 			PushOutput(output);
 			PushMeta(meta);
 			this.callbacks.l(callback);
 			Item self = new CallbackItem(this);
-			this.GetItems().E("_", self);
+			this.GetItems().Add("_", self);
 			bool skip = this.IsScope(8);
 			if (!skip)
 			{
@@ -74,47 +74,47 @@ namespace Twitter.Connector
 				{
 					Newline = "<br/>";
 					HttpHeaders headers = new HttpHeaders(this);
-					this.GetItems().E("_httpheaders", headers);
+					this.GetItems().Add("_httpheaders", headers);
 					RequestItem requestItem = new RequestItem();
-					this.GetItems().E("_request", requestItem);
+					this.GetItems().Add("_request", requestItem);
 					ResponseItem responseItem = new ResponseItem(this);
-					this.GetItems().E("_response", responseItem);
+					this.GetItems().Add("_response", responseItem);
 					CookiesItem cookies = new CookiesItem(this);
-					this.GetItems().E("_cookies", cookies);
+					this.GetItems().Add("_cookies", cookies);
 					skip = request.M() == null;
 					if (!skip)
 					{
 						SessionItem session = new SessionItem();
-						this.GetItems().E("_session", session);
+						this.GetItems().Add("_session", session);
 					}
 					Prefixes.l(request.R("~"));
 				}
 			}
 			ServerItem server = new ServerItem(this);
-			this.GetItems().E(ServerItem.c, server);
+			this.GetItems().Add(ServerItem.c, server);
 			AboutItem about = new AboutItem(this);
-			this.GetItems().E("_about", about);
+			this.GetItems().Add("_about", about);
 			ContextItem contextItem = new ContextItem(this);
-			this.GetItems().E("_context", contextItem);
+			this.GetItems().Add("_context", contextItem);
 			MirorelItem mirorel = new MirorelItem(this);
-			this.GetItems().E(MirorelItem.N, mirorel);
+			this.GetItems().Add(MirorelItem.N, mirorel);
 			SettingsItem settingsItem = new SettingsItem(this);
-			this.GetItems().E("_mirorel", settingsItem);
+			this.GetItems().Add("_mirorel", settingsItem);
 			skip = !this.IsScope(7);
 			if (!skip)
 			{
 				SettingsService settings = new SettingsService(this);
-				this.GetItems().E("_settings", settings);
+				this.GetItems().Add("_settings", settings);
 			}
 			InitPipeline();
 		}
 		public void AddBinding(Binding binding)
 		{
-			Bindings.E(Helpers.i(binding.I), binding);
+			Bindings.Add(Helpers.i(binding.I), binding);
 		}
 		public void RemoveBinding(Binding binding)
 		{
-			bool missing = Bindings.q(Helpers.i(binding.I)) == null;
+			bool missing = Bindings.Get(Helpers.i(binding.I)) == null;
 			if (!missing)
 			{
 				Bindings.Remove(Helpers.i(binding.I));
@@ -312,7 +312,7 @@ namespace Twitter.Connector
 				{
 					return;
 				}
-				Item item = (Item)this.GetItems().q(key);
+				Item item = (Item)this.GetItems().Get(key);
 				skip = item == null;
 				if (!skip)
 				{
@@ -413,7 +413,7 @@ namespace Twitter.Connector
 		public Item CreateItem(string name)
 		{
 			string key = Helpers.hS(name);
-			Item item = (Item)this.GetItems().q(key);
+			Item item = (Item)this.GetItems().Get(key);
 			Item result;
 			bool missing = item == null;
 			if (missing)
@@ -428,7 +428,7 @@ namespace Twitter.Connector
 					}
 				}
 				item = new Item();
-				this.GetItems().E(key, item);
+				this.GetItems().Add(key, item);
 				item.r = key;
 			}
 			result = item;
@@ -436,13 +436,13 @@ namespace Twitter.Connector
 		}
 		public Item EnsureItem(string name)
 		{
-			Item item = (Item)this.GetItems().q(name);
+			Item item = (Item)this.GetItems().Get(name);
 			Item result;
 			bool missing = item == null;
 			if (missing)
 			{
 				item = new Item();
-				this.GetItems().E(name, item);
+				this.GetItems().Add(name, item);
 				item.r = name;
 			}
 			result = item;
@@ -458,7 +458,7 @@ namespace Twitter.Connector
 			try
 			{
 				string key = Helpers.hS(name);
-				return (Item)this.GetItems().q(key);
+				return (Item)this.GetItems().Get(key);
 			}
 			catch (ConnectorException)
 			{
@@ -467,7 +467,7 @@ namespace Twitter.Connector
 		}
 		public Item LookupItem(string name)
 		{
-			Item item = (Item)this.GetItems().q(name);
+			Item item = (Item)this.GetItems().Get(name);
 			return item;
 		}
 		public Pipeline GetPipeline()
@@ -536,11 +536,11 @@ namespace Twitter.Connector
 			{
 				clone.GetMeta().ys(meta, true);
 			}
-			keys = objects.C();
+			keys = objects.GetCursor();
 			while (keys.LH())
 			{
 				key = keys.Lg();
-				clone.objects.E(key, objects.q(key));
+				clone.objects.Add(key, objects.Get(key));
 			}
 			clone.Listener = Listener;
 			result = clone;
@@ -560,15 +560,15 @@ namespace Twitter.Connector
 			}
 			clone = new ExecutionContext(engine, callback, response, handler, this.dataSource, mode);
 			meta = GetMeta();
-			clone.Items.E("_meta", meta);
+			clone.Items.Add("_meta", meta);
 			clone.PopMeta();
 			clone.PushMeta(meta);
 			clone.Bindings = Bindings;
-			keys = objects.C();
+			keys = objects.GetCursor();
 			while (keys.LH())
 			{
 				key = keys.Lg();
-				clone.objects.E(key, objects.q(key));
+				clone.objects.Add(key, objects.Get(key));
 			}
 			clone.Listener = Listener;
 			result = clone;
@@ -1121,7 +1121,7 @@ namespace Twitter.Connector
 				}
 				else
 				{
-					value = objects.q(key);
+					value = objects.Get(key);
 				}
 			}
 			return value;
@@ -1146,7 +1146,7 @@ namespace Twitter.Connector
 			}
 			else
 			{
-				objects.E(key, value);
+				objects.Add(key, value);
 			}
 		}
 	}

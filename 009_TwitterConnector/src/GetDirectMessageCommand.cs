@@ -41,10 +41,10 @@ internal class GetDirectMessageCommand: TwitterConnectorBase, ICommand
       string id = StringHelper.StripBrackets(Connection.WQ("id").Trim());
       string url = "https://api.twitter.com/1.1/direct_messages/events/show.json";
       ItemBag parameters = new ItemBag();
-      parameters.E("id",id);
+      parameters.Add("id",id);
       if(!StringHelper.IsNullOrEmpty(Connection.WQ("include_entities")))
         {
-        parameters.E("include_entities",Connection.WQ("include_entities"));
+        parameters.Add("include_entities",Connection.WQ("include_entities"));
         }
       RequestInfo request = new RequestInfo(input);
       RequestBuilder builder = new RequestBuilder(request);

@@ -179,7 +179,7 @@ namespace Twitter.Connector
                 }
 
                 // Filter out non select fields
-                StringCollection<String> selectFields = (StringCollection<String>)A.q(tablename);
+                StringCollection<String> selectFields = (StringCollection<String>)A.Get(tablename);
 
                 int count = StringHelper.ToInt(pRow.h(tablename + "_count"), 0);
                 if (StringHelper.ToInt(reltype) == 1) {
@@ -296,14 +296,14 @@ namespace Twitter.Connector
 			
 			bool foundOne = false;
 			ItemList srsrow = null;
-			Cursor i = (bnc) ? pRow.yZ(null, false).Y() : bna.C();
+			Cursor i = (bnc) ? pRow.yZ(null, false).Y() : bna.GetCursor();
 			while (i.LH())
 			{
 				string key = (string)i.Lg();
 				ODataFeedWriter.FeedColumn kv = p(key);
 
 				string tableName = StringHelper.ToLower(kv.Y);
-				if (base.D.M() > 0 && !base.D.ContainsKey("*") && !base.D.ContainsKey(tableName))
+				if (base.D.Count() > 0 && !base.D.ContainsKey("*") && !base.D.ContainsKey(tableName))
 				{
 					// ignore this pair because it's not something that the user has requested
 					// AND, the user has not asked for everything;

@@ -76,7 +76,7 @@ namespace Twitter.Connector
             {
                 string v = ValueAt(root, p);
                 if (v != null)
-                    pagingValues.eP((string)paging.q(p), v);
+                    pagingValues.eP((string)paging.Get(p), v);
             }
 
             List<object> elements = new List<object>();
@@ -92,13 +92,13 @@ namespace Twitter.Connector
                 {
                     object node = Find(element, Segments(p), Segments(path).Length);
                     if (node != null)
-                        row.eP((string)elementMap.q(p), ValueText(node));
+                        row.eP((string)elementMap.Get(p), ValueText(node));
                 }
                 foreach (string p in aggregates.Keys)
                 {
                     object node = Find(element, Segments(p), Segments(path).Length);
                     if (node != null)
-                        row.eP((string)aggregates.q(p), "XML".Equals(aggregateFormat, StringComparison.OrdinalIgnoreCase) ? ToXml(Last(p), node) : ToJson(node));
+                        row.eP((string)aggregates.Get(p), "XML".Equals(aggregateFormat, StringComparison.OrdinalIgnoreCase) ? ToXml(Last(p), node) : ToJson(node));
                 }
                 row.X(pagingValues.i());
                 rows.Add(row);

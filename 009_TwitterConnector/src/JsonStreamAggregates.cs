@@ -25,7 +25,7 @@ namespace Twitter.Connector
         Cursor d=e.C();
         while (d.LH())
          {
-          pending.E((string)d.Lg(), "");
+          pending.Add((string)d.Lg(), "");
          }
         this.tracking=true;
        }
@@ -197,7 +197,7 @@ namespace Twitter.Connector
        }
       else
        {
-        if (this.tracking && pending!=null && pending.M()>0)
+        if (this.tracking && pending!=null && pending.Count()>0)
          {
           string w=akf.U(ajv);
           if (pending.ContainsKey(w))
@@ -212,7 +212,7 @@ namespace Twitter.Connector
               pending.Remove(s);
              }
            }
-          if (pending.M()==0)
+          if (pending.Count()==0)
            {
             pending=null;
             this.tracking=false;

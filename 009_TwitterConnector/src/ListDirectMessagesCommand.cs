@@ -41,27 +41,27 @@ internal class ListDirectMessagesCommand: TwitterConnectorBase, ICommand, IResum
       // min_id is sent as since_id on every page, including cursor pages.
       if(!StringHelper.IsNullOrEmpty(Connection.WQ("min_id")))
         {
-        parameters.E("since_id",Connection.WQ("min_id"));
+        parameters.Add("since_id",Connection.WQ("min_id"));
         }
       // A paging cursor takes priority, and max_id is ignored whenever a nextpagetoken is present.
       if(!StringHelper.IsNullOrEmpty(Connection.WQ("nextpagetoken")))
         {
-        parameters.E("cursor",Connection.WQ("nextpagetoken"));
+        parameters.Add("cursor",Connection.WQ("nextpagetoken"));
         }
       else if(!StringHelper.IsNullOrEmpty(Connection.WQ("max_id")))
         {
-        parameters.E("max_id",Connection.WQ("max_id"));
+        parameters.Add("max_id",Connection.WQ("max_id"));
         }
       if(!StringHelper.IsNullOrEmpty(Connection.WQ("include_entities")))
         {
-        parameters.E("include_entities",Connection.WQ("include_entities"));
+        parameters.Add("include_entities",Connection.WQ("include_entities"));
         }
       if(!StringHelper.IsNullOrEmpty(Connection.WQ("skip_status")))
         {
-        parameters.E("skip_status",Connection.WQ("skip_status"));
+        parameters.Add("skip_status",Connection.WQ("skip_status"));
         }
       // The page size is fixed at 50, and no input can override it.
-      parameters.E("count","50");
+      parameters.Add("count","50");
       RequestInfo request = new RequestInfo(input);
       RequestBuilder builder = new RequestBuilder(request);
       string response = ExecuteRequest(builder,request,input,"GET",url,parameters,null);

@@ -689,7 +689,7 @@ namespace Twitter.Connector {
 
             var ret = new IResultSink<ExecutionContext2>();
             for (int i = 0; i < views.Count(); i++) {
-                var col = new ItemList(tablesViewsColumnIndex.M());
+                var col = new ItemList(tablesViewsColumnIndex.Count());
                 var info = views.Get(i);
                 col.Add(info.GetCatalogName());
                 col.Add(info.GetSchemaName());
@@ -1224,7 +1224,7 @@ namespace Twitter.Connector {
                     // matching index.
                     tablesViewsColumnIndex = new ItemBag();
                     for (int i = 0; i < count; i++) {
-                        tablesViewsColumnIndex.E(sysTablesViewsColumns.DH(i).GetColumnName().ToLower(), i);
+                        tablesViewsColumnIndex.Add(sysTablesViewsColumns.DH(i).GetColumnName().ToLower(), i);
                     }
                 }
             }
@@ -1360,7 +1360,7 @@ namespace Twitter.Connector {
             var customizedMetadata = new ItemBag();
             // IsPseudoColumn carries extra info marking it as a pseudo column itself. For that
             // reason it is built with ColumnFactory.ColumnWithExtraInfo rather than ColumnFactory.Column.
-            customizedMetadata.E("IsPseudoColumn", "true");
+            customizedMetadata.Add("IsPseudoColumn", "true");
             cols.Add(ColumnFactory.ColumnWithExtraInfo(catalog, schema, tablename, "IsPseudoColumn", "3", count++, "boolean", false, true, null, "", "", "", false, null, false, false, null, customizedMetadata));
 
             if (customizedCols != null) {

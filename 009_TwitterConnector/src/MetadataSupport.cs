@@ -120,7 +120,7 @@ namespace Twitter.Connector
             SharePointProvider.RequestParameters values = new SharePointProvider.RequestParameters();
             if (extraInfo != null)
                 foreach (string key in extraInfo.Keys)
-                    values.Add(key, extraInfo.q(key));
+                    values.Add(key, extraInfo.Get(key));
             return Column(catalog, schema, table, name, size, ordinal, typeName, isKey, isNullable, hidden, description, reference, defaultValue, isReadonly, values, isAutoIncrement);
         }
 

@@ -30,9 +30,9 @@ namespace Twitter.Connector
             connector.Callback("");
             connector.Source("");
             ItemBag parameters = new ItemBag();
-            parameters.E("x_auth_mode", "client_auth");
-            parameters.E("x_auth_username", context.WQ("user"));
-            parameters.E("x_auth_password", context.WQ("password"));
+            parameters.Add("x_auth_mode", "client_auth");
+            parameters.Add("x_auth_username", context.WQ("user"));
+            parameters.Add("x_auth_password", context.WQ("password"));
             ReadTokens(connector, Post(connector, context, AccessTokenUrl, parameters));
         }
 
@@ -83,7 +83,7 @@ namespace Twitter.Connector
             TwitterConnector connector = (TwitterConnector)settings;
             connector.Callback("");
             connector.Source("");
-            connector.ExtraParameters().E("oauth_callback", StringHelper.IfEmpty(connector.Location(), "oob"));
+            connector.ExtraParameters().Add("oauth_callback", StringHelper.IfEmpty(connector.Location(), "oob"));
             string response = Post(connector, context, RequestTokenUrl, new ItemBag());
             connector.ExtraParameters().Remove("oauth_callback");
             ReadTokens(connector, response);
@@ -93,7 +93,7 @@ namespace Twitter.Connector
         private static void Exchange(TwitterConnector connector, IOperationContext context, string verifier)
         {
             if (!StringHelper.IsNullOrEmpty(verifier))
-                connector.ExtraParameters().E("oauth_verifier", verifier);
+                connector.ExtraParameters().Add("oauth_verifier", verifier);
             string response = Post(connector, context, AccessTokenUrl, new ItemBag());
             connector.ExtraParameters().Remove("oauth_verifier");
             ReadTokens(connector, response);
@@ -151,7 +151,7 @@ namespace Twitter.Connector
             }
             object root = JsonReader.Parse(response);
             connector.Callback(JsonReader.ValueAt(root, "/json/access_token"));
-            connector.LastError(Convert.ToString(connector.ExtraParameters().q("grant_type"), CultureInfo.InvariantCulture));
+            connector.LastError(Convert.ToString(connector.ExtraParameters().Get("grant_type"), CultureInfo.InvariantCulture));
         }
 
         private static string Post(TwitterConnector connector, IOperationContext context, string url, ItemBag parameters)

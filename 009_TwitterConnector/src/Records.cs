@@ -35,7 +35,7 @@ namespace Twitter.Connector
         {
             foreach (string name in row.Map.Keys)
             {
-                int position = (int)row.Map.q(name);
+                int position = (int)row.Map.Get(name);
                 object value = position < row.Values.G() ? row.Values.h(position) : null;
                 if (value != null)
                     attributes.Add(new ItemAttribute(prefix + name, Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture)));

@@ -47,9 +47,9 @@ internal class SendDirectMessageCommand: TwitterConnectorBase, ICommand
         }
       else if(!StringHelper.IsNullOrEmpty(Connection.WQ("recipient_id")))
         {
-        parameters.E("user_id",Connection.WQ("recipient_id"));
+        parameters.Add("user_id",Connection.WQ("recipient_id"));
         }
-      parameters.E("text",Connection.WQ("text"));
+      parameters.Add("text",Connection.WQ("text"));
       string mediaId = "";
       // A file path is uploaded first and its returned id is used. MediaId is read only when no
       // file path is given.
@@ -67,7 +67,7 @@ internal class SendDirectMessageCommand: TwitterConnectorBase, ICommand
         }
       if(!StringHelper.IsNullOrEmpty(mediaId))
         {
-        parameters.E("media_id",mediaId);
+        parameters.Add("media_id",mediaId);
         }
       RequestInfo request = new RequestInfo(input);
       RequestBuilder builder = new RequestBuilder(request);
@@ -84,13 +84,13 @@ internal class SendDirectMessageCommand: TwitterConnectorBase, ICommand
       JsonBuilder json = new JsonBuilder();
       json.J(path + "/type","\"message_create\"");
       path += "/message_create";
-      json.J(path + "/target/recipient_id","\"" + parameters.q("user_id") + "\"");
-      json.J(path + "/message_data/text","\"" + EscapeJson(parameters.q("text") as string) + "\"");
-      if(!StringHelper.IsNullOrEmpty((string)parameters.q("media_id")))
+      json.J(path + "/target/recipient_id","\"" + parameters.Get("user_id") + "\"");
+      json.J(path + "/message_data/text","\"" + EscapeJson(parameters.Get("text") as string) + "\"");
+      if(!StringHelper.IsNullOrEmpty((string)parameters.Get("media_id")))
         {
         path += "/message_data/attachment";
         json.J(path + "/type",   "\"media\"");
-        json.J(path + "/media/id","\"" + parameters.q("media_id") + "\"");
+        json.J(path + "/media/id","\"" + parameters.Get("media_id") + "\"");
         }
       string body = json.ToString();
       return body;

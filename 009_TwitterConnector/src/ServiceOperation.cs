@@ -433,11 +433,11 @@ namespace Twitter.Connector
 					output.eb("info:connection", Connection);
 					output.eb("info:restrictuser", RestrictUser);
 					output.eb("info:restrictrole", RestrictRole);
-					Cursor cursor = OtherInfo.C();
+					Cursor cursor = OtherInfo.GetCursor();
 					while(cursor.LH())
 					{
 						string key = (string)cursor.Lg();
-						string value = (string)OtherInfo.q(key);
+						string value = (string)OtherInfo.Get(key);
 						output.eb("other:" + key, value);
 					}
 					context.InvokeCallback(output);
@@ -476,11 +476,11 @@ namespace Twitter.Connector
 							output.eI("info:value", argument.B);
 						}
 						output.eb("info:default", argument.J);
-						Cursor cursor = argument.u.C();
+						Cursor cursor = argument.u.GetCursor();
 						while(cursor.LH())
 						{
 							string key = (string)cursor.Lg();
-							string value = (string)argument.u.q(key);
+							string value = (string)argument.u.Get(key);
 							output.eb("other:" + key, value);
 						}
 						context.InvokeCallback(output);
@@ -511,11 +511,11 @@ namespace Twitter.Connector
 							output.eI("info:value", argument.B);
 						}
 						output.eb("info:default", argument.J);
-						Cursor cursor = argument.u.C();
+						Cursor cursor = argument.u.GetCursor();
 						while(cursor.LH())
 						{
 							string key = (string)cursor.Lg();
-							string value = (string)argument.u.q(key);
+							string value = (string)argument.u.Get(key);
 							output.eb("other:" + key, value);
 						}
 						context.InvokeCallback(output);
@@ -582,11 +582,11 @@ namespace Twitter.Connector
 									output.eb("info:ns", "http://www.connector.example/ns/v2/anonymous/");
 								}
 							}
-							Cursor cursor = argument.u.C();
+							Cursor cursor = argument.u.GetCursor();
 							while(cursor.LH())
 							{
 								string key = (string)cursor.Lg();
-								string value = (string)argument.u.q(key);
+								string value = (string)argument.u.Get(key);
 								output.eb("other:" + key, value);
 							}
 							context.InvokeCallback(output);
@@ -731,7 +731,7 @@ namespace Twitter.Connector
 					}
 					else if(node.B().Equals("other"))
 					{
-						OtherInfo.E(key, value);
+						OtherInfo.Add(key, value);
 					}
 				}
 			}
@@ -746,7 +746,7 @@ namespace Twitter.Connector
 					string space = node.B().ToLower();
 					if(space.Equals("other"))
 					{
-						argument.u.E(key, value);
+						argument.u.Add(key, value);
 					}
 					else if(key.StartsWith("desc"))
 					{
@@ -833,7 +833,7 @@ namespace Twitter.Connector
 					string value = node.C();
 					if(space.Equals("other"))
 					{
-						argument.u.E(key, value);
+						argument.u.Add(key, value);
 					}
 					else if(key.StartsWith("desc"))
 					{
@@ -963,7 +963,7 @@ namespace Twitter.Connector
 					string value = node.C();
 					if(space.Equals("other"))
 					{
-						argument.u.E(key, value);
+						argument.u.Add(key, value);
 					}
 					else if(key.StartsWith("desc"))
 					{

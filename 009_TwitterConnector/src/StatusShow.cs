@@ -37,13 +37,13 @@ namespace Twitter.Connector {
         // Only the literal "true" adds the flag; any other value leaves it out and the service
         // default applies.
         if (trimuser.Equals("true")) {
-          headers.E("trim_user", trimuser);
+          headers.Add("trim_user", trimuser);
         }
         if (includeentities.Equals("true")) {
-          headers.E("include_entities", includeentities);
+          headers.Add("include_entities", includeentities);
         }
         // Always sent so the status text comes back in extended form rather than truncated.
-        headers.E("tweet_mode", "extended");
+        headers.Add("tweet_mode", "extended");
         RequestInfo jsonFactory = new RequestInfo(evdefen);
         RequestBuilder currentParser = new RequestBuilder(jsonFactory);
         //Call webClient with our settings for a response

@@ -25,13 +25,13 @@ namespace Twitter.Connector {
                 //Get Authorization
                 this.ConfigureAuthentication();
                 ItemBag headers = new ItemBag();
-                headers.E("status", this.Connection.WQ("text"));
+                headers.Add("status", this.Connection.WQ("text"));
                 string trimuser = this.Connection.WQ("trim_user");
                 // Equals is called on the value directly, so this relies on WQ returning non-null
                 // for an unset input.
                 if (trimuser.Equals("true"))
                 {
-                        headers.E("trim_user", trimuser);
+                        headers.Add("trim_user", trimuser);
                 }
 
                 string includeentities = this.Connection.WQ("in_reply_to_status_id");
@@ -39,32 +39,32 @@ namespace Twitter.Connector {
                 // request.
                 if (!(includeentities == null || includeentities.Equals("")))
                 {
-                        headers.E("in_reply_to_status_id", includeentities);
+                        headers.Add("in_reply_to_status_id", includeentities);
                 }
 
                 string latitiude = this.Connection.WQ("lat");
                 if (!(latitiude == null || latitiude.Equals("")))
                 {
-                        headers.E("lat", latitiude);
+                        headers.Add("lat", latitiude);
                 }
 
                 string longitude = this.Connection.WQ("long");
                 if (!(longitude == null || longitude.Equals("")))
                 {
-                        headers.E("long", longitude);
+                        headers.Add("long", longitude);
                 }
 
                 string placeid = this.Connection.WQ("place_id");
                 if (!(placeid == null || placeid.Equals("")))
                 {
-                        headers.E("place_id", placeid);
+                        headers.Add("place_id", placeid);
                 }
 
                 string displaycoordinates = this.Connection.WQ("display_coordinates");
                 // Only the literal "true" is sent; "false" is never sent explicitly.
                 if (displaycoordinates.Equals("true"))
                 {
-                        headers.E("display_coordinates", displaycoordinates);
+                        headers.Add("display_coordinates", displaycoordinates);
                 }
 
                 // Collected ids are joined with commas, e.g. "11,22,33", and sent as one media_ids
@@ -124,7 +124,7 @@ namespace Twitter.Connector {
                 // media_ids is omitted when no media was supplied.
                 if (!(media_ids == null || media_ids.Equals("")))
                 {
-                        headers.E("media_ids", media_ids);
+                        headers.Add("media_ids", media_ids);
                 }
 
                 RequestInfo jsonFactory = new RequestInfo(evdefen);

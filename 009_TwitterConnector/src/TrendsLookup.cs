@@ -49,12 +49,12 @@ namespace Twitter.Connector {
                 // A caller woeid skips the closest-location lookup and saves a request.
                 if (StringHelper.IsNullOrEmpty(this.Connection.WQ("woeid"))) {//short circut if woeid exists
                   if (!StringHelper.IsNullOrEmpty(this.Connection.WQ("latitude"))) {
-                    headers.E("lat", this.Connection.WQ("latitude"));
+                    headers.Add("lat", this.Connection.WQ("latitude"));
                       // Kept so each trend row can echo the location that was searched.
                       this.latitude = this.Connection.WQ("latitude");
                   }
                   if (!StringHelper.IsNullOrEmpty(this.Connection.WQ("longitude"))) {
-                    headers.E("long", this.Connection.WQ("longitude"));
+                    headers.Add("long", this.Connection.WQ("longitude"));
                       this.longitude = this.Connection.WQ("longitude");
                   }
                   // Must be set before the lookup query so its rows fill the woeid fields and are
@@ -75,11 +75,11 @@ namespace Twitter.Connector {
                 url = "https://api.twitter.com/1.1/trends/place.json";
                 // A fresh bag so the lat/long from the lookup are not sent to the trends call.
                 headers = new ItemBag();
-                headers.E("id", this.woeid);
+                headers.Add("id", this.woeid);
                 which = WHICH_TREND; //Swap to returning trend values
                 ItemBag namespaces = new ItemBag();
                 // Maps the response's as_of value to the date column read when building ids.
-                namespaces.E("/json/as_of", "date");
+                namespaces.Add("/json/as_of", "date");
                 //Call webClient asking for trend values with the woeid
                 string trendsResponse = this.ExecuteRequest(currentParser, jsonFactory, evdefen, "GET", url, headers, null);
                 //Get the trend data: run intervaul stuff.

@@ -93,7 +93,7 @@ internal class TwitterAuthCommand : ICommand
                     connector.OAuthVersion("2.0");
                     connector.ConsumerKey("https://api.twitter.com/oauth2/token");
                     ItemBag parameters = connector.ExtraParameters();
-                    parameters.E("grant_type", "client_credentials");
+                    parameters.Add("grant_type", "client_credentials");
                     connector.ExtraParameters(parameters);
                     connector.LastError("client_credentials");
                     OAuthFlow.q((OAuthSettings)connector, context, true, 0);

@@ -213,7 +213,7 @@ namespace Twitter.Connector
             {
                 builder.SetStatus((int)response.StatusCode);
                 foreach (string name in response.Headers.AllKeys)
-                    builder.Headers().E(name.ToLowerInvariant(), response.Headers[name]);
+                    builder.Headers().Add(name.ToLowerInvariant(), response.Headers[name]);
                 IStreamListener listener = builder.Listener() as IStreamListener;
                 if (!readResponse && listener != null && (int)response.StatusCode < 400)
                 {
@@ -308,7 +308,7 @@ namespace Twitter.Connector
                 oauth["oauth_token"] = Callback();
             foreach (string key in ExtraParameters().Keys)
                 if (key.StartsWith("oauth_"))
-                    oauth[key] = Convert.ToString(ExtraParameters().q(key), CultureInfo.InvariantCulture);
+                    oauth[key] = Convert.ToString(ExtraParameters().Get(key), CultureInfo.InvariantCulture);
 
             List<KeyValuePair<string, string>> all = new List<KeyValuePair<string, string>>();
             foreach (KeyValuePair<string, string> p in oauth)
@@ -329,7 +329,7 @@ namespace Twitter.Connector
             }
             if (signParameters)
                 foreach (string key in parameters.Keys)
-                    all.Add(new KeyValuePair<string, string>(TwitterConnectorBase.UrlEncode(key), TwitterConnectorBase.UrlEncode(Convert.ToString(parameters.q(key), CultureInfo.InvariantCulture) ?? "")));
+                    all.Add(new KeyValuePair<string, string>(TwitterConnectorBase.UrlEncode(key), TwitterConnectorBase.UrlEncode(Convert.ToString(parameters.Get(key), CultureInfo.InvariantCulture) ?? "")));
             all.Sort((a, b) => a.Key != b.Key ? string.CompareOrdinal(a.Key, b.Key) : string.CompareOrdinal(a.Value, b.Value));
 
             StringBuilder normalized = new StringBuilder();
@@ -366,7 +366,7 @@ namespace Twitter.Connector
             {
                 if (sb.Length > 0) sb.Append('&');
                 sb.Append(TwitterConnectorBase.UrlEncode(key)).Append('=')
-                  .Append(TwitterConnectorBase.UrlEncode(Convert.ToString(parameters.q(key), CultureInfo.InvariantCulture) ?? ""));
+                  .Append(TwitterConnectorBase.UrlEncode(Convert.ToString(parameters.Get(key), CultureInfo.InvariantCulture) ?? ""));
             }
             return sb.ToString();
         }

@@ -266,9 +266,9 @@ namespace Twitter.Connector
 			ItemBag paging = new ItemBag();
 			bool notPremium = !StringHelper.EqualsIgnoreCase(Connection.WQ("ispremiumtwitter"), "true");
 			if (!notPremium) {
-				paging.E("/json/next", "next");
+				paging.Add("/json/next", "next");
 			} else {
-				paging.E("/json/next_cursor", "nextpage");
+				paging.Add("/json/next_cursor", "nextpage");
 			}
 			RunMappedQuery(response, path, source, resumable, paging, false);
 		}
@@ -288,13 +288,13 @@ namespace Twitter.Connector
 			// The xpaths and names lists are read by the same index, so both lists must be the
 			// same length and in the same order.
 			for (int index = 0; index < Connection.WO("aggregatexpaths"); index++) {
-				aggregates.E(path + Connection.yW("aggregatexpaths", index), Connection.yW("aggregatenames", index));
+				aggregates.Add(path + Connection.yW("aggregatexpaths", index), Connection.yW("aggregatenames", index));
 			}
 			
 			ItemBag elementMap = new ItemBag();
 		
 			for (int index = 0; index < Connection.WO("elementmapxpaths"); index++) {
-				elementMap.E(path + Connection.yW("elementmapxpaths", index), Connection.yW("elementmapnames", index));
+				elementMap.Add(path + Connection.yW("elementmapxpaths", index), Connection.yW("elementmapnames", index));
 			}
 			reader.C(source);
 			reader.w(aggregates);

@@ -125,10 +125,10 @@ namespace Twitter.Connector{
             // kept in matching order.
             SqlOptions.SetDetailedTranslation(true);
             ItemBag filters = SqlOptions.TranslateStatement(Query.GetStatement(), Parameters, new ColumnSource(columns));
-            Cursor cursor = filters.C();
+            Cursor cursor = filters.GetCursor();
             while (cursor.LH()){
               string name = (string)cursor.Lg();
-              string value = (string)filters.q(name);
+              string value = (string)filters.Get(name);
               this.Request.eP("parameter:name#", name);
               this.Request.eP("parameter:value#", value);
             }
@@ -346,7 +346,7 @@ namespace Twitter.Connector{
           // Pseudo columns are inputs, not outputs, and columns are left unmapped entirely when
           // DevEnvironment is set.
           if (!isPseudoColumn && StringHelper.IsNullOrEmpty(this.Context.WQ("DevEnvironment"))) {
-            columnMap.E(outputName.ToLower(), this.columns[index]);
+            columnMap.Add(outputName.ToLower(), this.columns[index]);
           }
           if (!StringHelper.IsNullOrEmpty(this.columns[index].GetExtraInfo("other:reflectvalue")) && StringHelper.ParseBoolean(this.columns[index].GetExtraInfo("other:reflectvalue"), false)) {
             reflectedColumns.Add(this.columns[index].GetColumnName());
@@ -392,10 +392,10 @@ namespace Twitter.Connector{
       /// </summary>
       private void ApplyIdFilters(string key) {
         ItemBag filters = this.SqlOptions.TranslateStatement(this.Query.GetStatement(), this.Parameters, new ColumnSource(this.columns));
-        Cursor cursor = filters.C();
+        Cursor cursor = filters.GetCursor();
         while (cursor.LH()) {
           string name = (string)cursor.Lg();
-          string value = (string)filters.q(name);
+          string value = (string)filters.Get(name);
           // Filter names look like column[op], e.g. "id[>=]" gives column "id" and comparison
           // ">=".
           string column = StringHelper2.Substring(name, 0, name.IndexOf('['));

@@ -223,7 +223,7 @@ namespace Twitter.Connector {
         for (int index = 0; index < recordKeys.Length; index++) {
           string key = recordKeys[index];
           if (columns.ContainsKey(key)) {
-            EvdeFen.Sql.ColumnInfo column = (EvdeFen.Sql.ColumnInfo) columns.q(key);
+            EvdeFen.Sql.ColumnInfo column = (EvdeFen.Sql.ColumnInfo) columns.Get(key);
             string value = record.eD(key, 0);
             // Date values (type 5) longer than 10 characters are cut to the first 10 characters,
             // for example "2020-01-02T10:00" becomes "2020-01-02". The date part is kept so later
@@ -236,7 +236,7 @@ namespace Twitter.Connector {
               this.Context.It(column.GetColumnName(), value, 0);
             }
 
-          } else if (columns.M() == 0) {
+          } else if (columns.Count() == 0) {
             this.Context.It(key, record.eD(key, 0), 0);
           }
         }

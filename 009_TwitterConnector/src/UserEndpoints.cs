@@ -103,7 +103,7 @@ namespace Twitter.Connector
             ConfigureAuthentication();
             ItemBag parameters = UserParameters("User Lookup");
             if (parameters.ContainsKey("user_id"))
-                parameters.Add("user_id", StringHelper.StripBrackets((string)parameters.q("user_id")));
+                parameters.Add("user_id", StringHelper.StripBrackets((string)parameters.Get("user_id")));
             if (!StringHelper.IsNullOrEmpty(Connection.GetInput("include_entities")))
                 parameters.Add("include_entities", Connection.GetInput("include_entities"));
             RequestInfo request = new RequestInfo(info);

@@ -33,45 +33,45 @@ namespace Twitter.Connector {
                 }
                 if (!StringHelper.IsNullOrEmpty(userid))
                 {
-                        headers.E("user_id", userid);
+                        headers.Add("user_id", userid);
                 }
                 if (!StringHelper.IsNullOrEmpty(screenname))
                 {
-                        headers.E("screen_name", screenname);
+                        headers.Add("screen_name", screenname);
                 }
                 if (!StringHelper.IsNullOrEmpty(this.Connection.WQ("min_id")))
                 {
                         // min_id is passed through unchanged as since_id, which the service treats
                         // as exclusive.
-                        headers.E("since_id", this.Connection.WQ("min_id"));//Not since, but we're using the paging variable that will break if we off by 1
+                        headers.Add("since_id", this.Connection.WQ("min_id"));//Not since, but we're using the paging variable that will break if we off by 1
                 }
                 // A page token takes precedence over a caller max_id, so later pages keep moving
                 // backward.
                 if (!StringHelper.IsNullOrEmpty(this.Connection.WQ("nextpagetoken")))
                 {
-                        headers.E("max_id", this.Connection.WQ("nextpagetoken"));
+                        headers.Add("max_id", this.Connection.WQ("nextpagetoken"));
                 }
                 else if (!StringHelper.IsNullOrEmpty(this.Connection.WQ("max_id")))
                 {
-                        headers.E("max_id", this.Connection.WQ("max_id"));
+                        headers.Add("max_id", this.Connection.WQ("max_id"));
                 }
 
                 if (this.Connection.WQ("trim_user").Equals("true"))
                 {
-                        headers.E("trim_user", this.Connection.WQ("trim_user"));
+                        headers.Add("trim_user", this.Connection.WQ("trim_user"));
                 }
 
                 // include_rts is sent only when include_retweets is not true, with true as the
                 // default when unset.
                 if (!StringHelper.ParseBoolean(this.Connection.WQ("include_retweets"), true))
                 {
-                        headers.E("include_rts", this.Connection.WQ("include_retweets"));
+                        headers.Add("include_rts", this.Connection.WQ("include_retweets"));
                 }
 
-                headers.E("tweet_mode", "extended");
+                headers.Add("tweet_mode", "extended");
 
                 // 200 is the largest page the endpoint returns.
-                headers.E("count", "200");//The list has a max of 200 statuses
+                headers.Add("count", "200");//The list has a max of 200 statuses
                 RequestInfo jsonFactory = new RequestInfo(evdefen);
                 RequestBuilder currentParser = new RequestBuilder(jsonFactory);
                 //Call webClient with our settings for a response

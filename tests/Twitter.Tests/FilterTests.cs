@@ -20,8 +20,8 @@ namespace Twitter.Tests
         public void IdRangeOnTweetsBecomesRequestItems()
         {
             ItemBag items = Translate("SELECT * FROM Tweets WHERE ID > 100 AND ID < 200", false);
-            Assert.Equal("100", items.q("id[>]"));
-            Assert.Equal("200", items.q("id[<]"));
+            Assert.Equal("100", items.Get("id[>]"));
+            Assert.Equal("200", items.Get("id[<]"));
         }
 
         [Fact]

@@ -70,12 +70,12 @@ namespace Twitter.Connector
                 bnc = false;
                 foreach (string column in select.Split(','))
                     if (column.Trim().Length > 0)
-                        bna.E(column.Trim(), new FeedColumn(column.Trim(), "string"));
+                        bna.Add(column.Trim(), new FeedColumn(column.Trim(), "string"));
             }
             string expand = RequestInput.h("odata:expand") ?? "";
             foreach (string table in expand.Split(','))
                 if (table.Trim().Length > 0)
-                    D.E(table.Trim(), table.Trim());
+                    D.Add(table.Trim(), table.Trim());
         }
 
         protected internal virtual bool CanWriteNested()
@@ -131,7 +131,7 @@ namespace Twitter.Connector
         /// <summary>The column of a name: its FeedColumn, or the name itself as a string.</summary>
         protected internal FeedColumn p(string name)
         {
-            return (FeedColumn)bna.q(name) ?? new FeedColumn(name, "string");
+            return (FeedColumn)bna.Get(name) ?? new FeedColumn(name, "string");
         }
 
         /// <summary>The address of the next page: the set's address with the skip token, or null.</summary>

@@ -159,14 +159,14 @@ namespace Twitter.Connector
 
     internal partial class ItemBag
     {
-        public void E(object key, object value)
+        public void Add(object key, object value)
         {
-            E((string)key, value);
+            Add((string)key, value);
         }
 
-        public object q(object key)
+        public object Get(object key)
         {
-            return q((string)key);
+            return Get((string)key);
         }
     }
 
