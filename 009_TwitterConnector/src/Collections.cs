@@ -65,7 +65,7 @@ namespace Twitter.Connector
     }
 
     /// <summary>
-    /// Forward cursor: LH moves to the next entry and says whether there is one, Lg returns it.
+    /// Forward cursor: MoveNext moves to the next entry and says whether there is one, GetCurrent returns it.
     /// </summary>
     internal class Cursor
     {
@@ -77,13 +77,13 @@ namespace Twitter.Connector
             this.items = items;
         }
 
-        public bool LH()
+        public bool MoveNext()
         {
             index++;
             return index < items.Length;
         }
 
-        public object Lg()
+        public object GetCurrent()
         {
             return items[index];
         }

@@ -126,9 +126,9 @@ namespace Twitter.Connector
             if (types == null)
                 return null;
             Cursor keys = types.i();
-            while (keys.LH())
+            while (keys.MoveNext())
             {
-                string key = (string)keys.Lg();
+                string key = (string)keys.GetCurrent();
                 if (key.EndsWith("." + suffix, StringComparison.Ordinal))
                     return types.M(key);
             }

@@ -537,9 +537,9 @@ namespace Twitter.Connector
 				clone.GetMeta().ys(meta, true);
 			}
 			keys = objects.GetCursor();
-			while (keys.LH())
+			while (keys.MoveNext())
 			{
-				key = keys.Lg();
+				key = keys.GetCurrent();
 				clone.objects.Add(key, objects.Get(key));
 			}
 			clone.Listener = Listener;
@@ -565,9 +565,9 @@ namespace Twitter.Connector
 			clone.PushMeta(meta);
 			clone.Bindings = Bindings;
 			keys = objects.GetCursor();
-			while (keys.LH())
+			while (keys.MoveNext())
 			{
-				key = keys.Lg();
+				key = keys.GetCurrent();
 				clone.objects.Add(key, objects.Get(key));
 			}
 			clone.Listener = Listener;

@@ -24,9 +24,9 @@ namespace Twitter.Connector
 			IndexTable<string, string> others = new IndexTable<string, string>();
 			ItemLoader.G(this.definition.FF());
 			Cursor cursor = this.definition.W.Y();
-			while (cursor.LH())
+			while (cursor.MoveNext())
 			{
-				AttributeNode attribute = (AttributeNode)cursor.Lg();
+				AttributeNode attribute = (AttributeNode)cursor.GetCurrent();
 				string attrName = attribute.V();
 				string attrValue = attribute.C();
 				bool skip = !attrName.StartsWith("desc");
@@ -141,9 +141,9 @@ namespace Twitter.Connector
 				text.Ft("\" restrictuser=\"").Ft(restrictUser);
 				text.Ft("\" restrictrole=\"").Ft(restrictRole);
 				Cursor keys = others.i();
-				while (keys.LH())
+				while (keys.MoveNext())
 				{
-					string key = (string)keys.Lg();
+					string key = (string)keys.GetCurrent();
 					text.Ft("\" ").Ft(key).Ft("=\"").Ft(others.M(key));
 				}
 				text.Ft("\" ");
@@ -155,9 +155,9 @@ namespace Twitter.Connector
 				text.Ft(">");
 				ItemList children = this.definition.FH();
 				cursor = children.Y();
-				while (cursor.LH())
+				while (cursor.MoveNext())
 				{
-					ItemDefinition child = (ItemDefinition)cursor.Lg();
+					ItemDefinition child = (ItemDefinition)cursor.GetCurrent();
 					skip = !(child.e is ItemWrapper);
 					if (!skip)
 					{

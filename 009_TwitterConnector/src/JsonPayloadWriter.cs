@@ -297,9 +297,9 @@ namespace Twitter.Connector
 			bool foundOne = false;
 			ItemList srsrow = null;
 			Cursor i = (bnc) ? pRow.yZ(null, false).Y() : bna.GetCursor();
-			while (i.LH())
+			while (i.MoveNext())
 			{
-				string key = (string)i.Lg();
+				string key = (string)i.GetCurrent();
 				ODataFeedWriter.FeedColumn kv = p(key);
 
 				string tableName = StringHelper.ToLower(kv.Y);

@@ -23,9 +23,9 @@ namespace Twitter.Connector
         // tracking stops so later values cost nothing.
         pending=new ItemBag(e.M());
         Cursor d=e.C();
-        while (d.LH())
+        while (d.MoveNext())
          {
-          pending.Add((string)d.Lg(), "");
+          pending.Add((string)d.GetCurrent(), "");
          }
         this.tracking=true;
        }

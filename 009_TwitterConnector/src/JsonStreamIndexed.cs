@@ -34,9 +34,9 @@ namespace Twitter.Connector
       if (ajy)
        {
         Cursor d=base.e.C();
-        while (d.LH())
+        while (d.MoveNext())
          {
-          string f=(string)d.Lg();
+          string f=(string)d.GetCurrent();
           if (!ClosingBracketSeen && f.EndsWith("]"))
            {
             ClosingBracketSeen=true;

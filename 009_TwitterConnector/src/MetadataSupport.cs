@@ -446,8 +446,8 @@ namespace Twitter.Connector
             if (columns == null && tables.B() > 0)
             {
                 Cursor keys = tables.i();
-                keys.LH();
-                columns = tables.M((string)keys.Lg());
+                keys.MoveNext();
+                columns = tables.M((string)keys.GetCurrent());
             }
             return columns == null ? null : ColumnResolver.GetColumn(column, columns);
         }

@@ -1414,7 +1414,7 @@ namespace Twitter.Connector {
 			Cursor					t = this.scripts.i();
 			string[]				ret = new string[this.scripts.B()];
 			int						i = 0;
-			while( t.LH() )  ret[i++] = (string)t.Lg();
+			while( t.MoveNext() )  ret[i++] = (string)t.GetCurrent();
 			return ret;			  
 		}
 		/// <summary>

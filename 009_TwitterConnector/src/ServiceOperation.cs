@@ -434,9 +434,9 @@ namespace Twitter.Connector
 					output.eb("info:restrictuser", RestrictUser);
 					output.eb("info:restrictrole", RestrictRole);
 					Cursor cursor = OtherInfo.GetCursor();
-					while(cursor.LH())
+					while(cursor.MoveNext())
 					{
-						string key = (string)cursor.Lg();
+						string key = (string)cursor.GetCurrent();
 						string value = (string)OtherInfo.Get(key);
 						output.eb("other:" + key, value);
 					}
@@ -477,9 +477,9 @@ namespace Twitter.Connector
 						}
 						output.eb("info:default", argument.J);
 						Cursor cursor = argument.u.GetCursor();
-						while(cursor.LH())
+						while(cursor.MoveNext())
 						{
-							string key = (string)cursor.Lg();
+							string key = (string)cursor.GetCurrent();
 							string value = (string)argument.u.Get(key);
 							output.eb("other:" + key, value);
 						}
@@ -512,9 +512,9 @@ namespace Twitter.Connector
 						}
 						output.eb("info:default", argument.J);
 						Cursor cursor = argument.u.GetCursor();
-						while(cursor.LH())
+						while(cursor.MoveNext())
 						{
-							string key = (string)cursor.Lg();
+							string key = (string)cursor.GetCurrent();
 							string value = (string)argument.u.Get(key);
 							output.eb("other:" + key, value);
 						}
@@ -583,9 +583,9 @@ namespace Twitter.Connector
 								}
 							}
 							Cursor cursor = argument.u.GetCursor();
-							while(cursor.LH())
+							while(cursor.MoveNext())
 							{
-								string key = (string)cursor.Lg();
+								string key = (string)cursor.GetCurrent();
 								string value = (string)argument.u.Get(key);
 								output.eb("other:" + key, value);
 							}

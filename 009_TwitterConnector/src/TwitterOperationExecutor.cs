@@ -126,8 +126,8 @@ namespace Twitter.Connector{
             SqlOptions.SetDetailedTranslation(true);
             ItemBag filters = SqlOptions.TranslateStatement(Query.GetStatement(), Parameters, new ColumnSource(columns));
             Cursor cursor = filters.GetCursor();
-            while (cursor.LH()){
-              string name = (string)cursor.Lg();
+            while (cursor.MoveNext()){
+              string name = (string)cursor.GetCurrent();
               string value = (string)filters.Get(name);
               this.Request.eP("parameter:name#", name);
               this.Request.eP("parameter:value#", value);
@@ -393,8 +393,8 @@ namespace Twitter.Connector{
       private void ApplyIdFilters(string key) {
         ItemBag filters = this.SqlOptions.TranslateStatement(this.Query.GetStatement(), this.Parameters, new ColumnSource(this.columns));
         Cursor cursor = filters.GetCursor();
-        while (cursor.LH()) {
-          string name = (string)cursor.Lg();
+        while (cursor.MoveNext()) {
+          string name = (string)cursor.GetCurrent();
           string value = (string)filters.Get(name);
           // Filter names look like column[op], e.g. "id[>=]" gives column "id" and comparison
           // ">=".
