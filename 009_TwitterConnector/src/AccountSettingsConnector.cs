@@ -36,11 +36,11 @@ namespace Twitter.Connector
 		
 		public string I() {
 			TextBuilder builder = new TextBuilder();
-			builder.Ft("<mirorel:info desc='Shows general information about the currently authenticated user.'>");
-			builder.Ft(AuthInputs);	
-			builder.Ft(CommonInputs);
-			builder.Ft(AccountSettingsSchema(""));
-			builder.Ft("</mirorel:info>");
+			builder.Append("<mirorel:info desc='Shows general information about the currently authenticated user.'>");
+			builder.Append(AuthInputs);	
+			builder.Append(CommonInputs);
+			builder.Append(AccountSettingsSchema(""));
+			builder.Append("</mirorel:info>");
 			string info = builder.ToString();
 			return info;
 		}

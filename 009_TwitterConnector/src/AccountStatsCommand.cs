@@ -123,9 +123,9 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
       for (int i = 0; i < ids.Length; i++) { 
         string id = ids[i].Substring(1, ids[i].Length - 2);
         if (i < 19)
-          current.Ft((0 == current.q() ? id : "," + id));
+          current.Append((0 == current.Length() ? id : "," + id));
         else
-          overflow.Ft((0 == overflow.q() ? "'" + id + "'" : ",'" + id + "'"));
+          overflow.Append((0 == overflow.Length() ? "'" + id + "'" : ",'" + id + "'"));
         }
       entityIds = current.ToString();
       }
@@ -162,7 +162,7 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
           }
         // Only the last row carries the overflow ids, so the caller can request the remaining
         // entities as the next page.
-        if(i == rows.w()-1 && overflow.q() > 0)
+        if(i == rows.w()-1 && overflow.Length() > 0)
           Connection.yL("nextpage", "(" + overflow.ToString() + ")");
         Connection.Ws();
 

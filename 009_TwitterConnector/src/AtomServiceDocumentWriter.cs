@@ -42,24 +42,24 @@ namespace Twitter.Connector
 
         protected internal virtual void WriteServiceHeader(string pDefaultName)	
         {
-            F.Ft("<?xml version=\"1.0\" encoding=\"utf-8\" standalone=\"yes\"?>\r\n");
-            F.Ft("<service xml:base=\"");
+            F.Append("<?xml version=\"1.0\" encoding=\"utf-8\" standalone=\"yes\"?>\r\n");
+            F.Append("<service xml:base=\"");
             if (pDefaultName == null)
             {
                 pDefaultName = "Default";
             }
-            F.Ft(this.BaseUri);
-            F.Ft("\" ");
-            F.Ft("xmlns:atom=\"http://www.w3.org/2005/Atom\" ");
-            F.Ft("xmlns:app=\"http://www.w3.org/2007/app\" ");
+            F.Append(this.BaseUri);
+            F.Append("\" ");
+            F.Append("xmlns:atom=\"http://www.w3.org/2005/Atom\" ");
+            F.Append("xmlns:app=\"http://www.w3.org/2007/app\" ");
             if (this.ODataVersion >= Version4)
             {
-                F.Ft("xmlns:metadata=\"").Ft("http://docs.oasis-open.org/odata/ns/metadata").Ft("\" ");
-                F.Ft("metadata:context=\"$metadata\" ");
+                F.Append("xmlns:metadata=\"").Append("http://docs.oasis-open.org/odata/ns/metadata").Append("\" ");
+                F.Append("metadata:context=\"$metadata\" ");
             }
-            F.Ft("xmlns=\"http://www.w3.org/2007/app\">\r\n");
-            F.Ft(SingleIndent + "<workspace>\r\n");
-            F.Ft(DoubleIndent + "<atom:title>" + pDefaultName + "</atom:title>\r\n");
+            F.Append("xmlns=\"http://www.w3.org/2007/app\">\r\n");
+            F.Append(SingleIndent + "<workspace>\r\n");
+            F.Append(DoubleIndent + "<atom:title>" + pDefaultName + "</atom:title>\r\n");
         }
 
         protected internal virtual void WriteCollectionEntry(string pCollection)
@@ -69,18 +69,18 @@ namespace Twitter.Connector
 
         protected internal virtual void WriteWorkspaceItem(string pType, string pCollection)
 		{
-            F.Ft(DoubleIndent+"<"+pType+" href=\"");
-            F.Ft(Helpers.o(pCollection));
-            F.Ft("\">\r\n");
-            F.Ft(TripleIndent + "<atom:title>");
-            F.Ft(Helpers.o(pCollection));
-            F.Ft("</atom:title>\r\n");
-            F.Ft(DoubleIndent + "</" + pType + ">\r\n");
+            F.Append(DoubleIndent+"<"+pType+" href=\"");
+            F.Append(Helpers.o(pCollection));
+            F.Append("\">\r\n");
+            F.Append(TripleIndent + "<atom:title>");
+            F.Append(Helpers.o(pCollection));
+            F.Append("</atom:title>\r\n");
+            F.Append(DoubleIndent + "</" + pType + ">\r\n");
 		}
 
         protected internal virtual void WriteWorkspaceEnd()
 		{
-			F.Ft(SingleIndent+"</workspace>\r\n</service>\r\n");
+			F.Append(SingleIndent+"</workspace>\r\n</service>\r\n");
 		}
 
         protected internal void InitializeService(ExecutionContext pResult)

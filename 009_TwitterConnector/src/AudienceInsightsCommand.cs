@@ -114,14 +114,14 @@ internal class AudienceInsightsCommand: TwitterConnectorBase, ICommand, IResumab
     public string Describe()
       {
       TextBuilder info = new TextBuilder();
-      info.Ft("<mirorel:info desc=\'Looks up information on a specified user id or screen name.\'>");
-      info.Ft(AuthInputs);
-      info.Ft("<input name=\'user_id\' desc=\'The ID of the user to return results for. Helpful for distinguishing when a valid user ID is also a valid screen name.\' />");
-      info.Ft("<input name=\'screen_name\' desc=\'The screen name of the user to return results for. Helpful for distinguishing when a valid screen name is also a user ID.\' />");
-      info.Ft("<input name=\'include_entities\' desc=\'When set to true, each tweet will include a node called \"entities,\". This node offers a variety of metadata about the tweet in a discreet structure, including: user_mentions, urls, and hashtags.\' values=\'true,false\' default=\'false\' />");
-      info.Ft(CommonInputs);
-      info.Ft(UserSchema(""));
-      info.Ft("</mirorel:info>");
+      info.Append("<mirorel:info desc=\'Looks up information on a specified user id or screen name.\'>");
+      info.Append(AuthInputs);
+      info.Append("<input name=\'user_id\' desc=\'The ID of the user to return results for. Helpful for distinguishing when a valid user ID is also a valid screen name.\' />");
+      info.Append("<input name=\'screen_name\' desc=\'The screen name of the user to return results for. Helpful for distinguishing when a valid screen name is also a user ID.\' />");
+      info.Append("<input name=\'include_entities\' desc=\'When set to true, each tweet will include a node called \"entities,\". This node offers a variety of metadata about the tweet in a discreet structure, including: user_mentions, urls, and hashtags.\' values=\'true,false\' default=\'false\' />");
+      info.Append(CommonInputs);
+      info.Append(UserSchema(""));
+      info.Append("</mirorel:info>");
       string result = info.ToString();
       return result;
       }

@@ -277,19 +277,13 @@ namespace Twitter.Connector
     }
 
     /// <summary>
-    /// String builder of the part: Ft and Append add text, AppendLine adds a line, q is the length.
+    /// String builder of the part: Append adds text, AppendLine adds a line, Length is the length.
     /// </summary>
     internal partial class TextBuilder
     {
         private readonly StringBuilder sb = new StringBuilder();
 
-        public TextBuilder Ft(string text)
-        {
-            sb.Append(text);
-            return this;
-        }
-
-        public TextBuilder Ft(char c)
+        public TextBuilder Append(char c)
         {
             sb.Append(c);
             return this;
@@ -307,7 +301,7 @@ namespace Twitter.Connector
             return this;
         }
 
-        public int q()
+        public int Length()
         {
             return sb.Length;
         }

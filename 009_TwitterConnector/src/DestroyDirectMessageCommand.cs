@@ -52,12 +52,12 @@ internal class DestroyDirectMessageCommand: TwitterConnectorBase, ICommand
     public string Describe()
       {
       TextBuilder info = new TextBuilder();
-      info.Ft("<mirorel:info desc='Destroys the direct message matching the specified id.'>");
-      info.Ft(AuthInputs);
-      info.Ft("<input name='id' desc='The id of the direct message to destroy.' required='true' />");
-      info.Ft(CommonInputs);
-      info.Ft(DirectMessageSchema(""));
-      info.Ft("</mirorel:info>");
+      info.Append("<mirorel:info desc='Destroys the direct message matching the specified id.'>");
+      info.Append(AuthInputs);
+      info.Append("<input name='id' desc='The id of the direct message to destroy.' required='true' />");
+      info.Append(CommonInputs);
+      info.Append(DirectMessageSchema(""));
+      info.Append("</mirorel:info>");
       string result = info.ToString();
       return result;
       }

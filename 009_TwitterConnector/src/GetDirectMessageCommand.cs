@@ -55,16 +55,16 @@ internal class GetDirectMessageCommand: TwitterConnectorBase, ICommand
     public string Describe()
       {
       TextBuilder info = new TextBuilder();
-      info.Ft("<mirorel:info desc='Retrieves direct messages that have been received by the authenticated author.'>");
-      info.Ft(AuthInputs);
-      info.Ft("<input name='id' desc='The id of the direct message to get.' required='true' />");
-      info.Ft("<input name='include_entities' desc='Whether or not to include entries.' values='true,false'/>");
-      info.Ft(CommonInputs);
-      info.Ft(DirectMessageSchema(""));
-      info.Ft(EntitiesSchema(""));
-      info.Ft(UserSchema("sender_"));
-      info.Ft(UserSchema("recipient_"));
-      info.Ft("</mirorel:info>");
+      info.Append("<mirorel:info desc='Retrieves direct messages that have been received by the authenticated author.'>");
+      info.Append(AuthInputs);
+      info.Append("<input name='id' desc='The id of the direct message to get.' required='true' />");
+      info.Append("<input name='include_entities' desc='Whether or not to include entries.' values='true,false'/>");
+      info.Append(CommonInputs);
+      info.Append(DirectMessageSchema(""));
+      info.Append(EntitiesSchema(""));
+      info.Append(UserSchema("sender_"));
+      info.Append(UserSchema("recipient_"));
+      info.Append("</mirorel:info>");
       string result = info.ToString();
       return result;
       }

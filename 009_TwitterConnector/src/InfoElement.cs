@@ -130,29 +130,29 @@ namespace Twitter.Connector
 			try
 			{
 				TextBuilder text = new TextBuilder();
-				text.Ft("<").Ft(GetName()).Ft(" description=\"").Ft(description);
-				text.Ft("\" keywords=\"").Ft(keywords);
-				text.Ft("\" title=\"").Ft(title);
-				text.Ft("\" treatas=\"").Ft(treatAs);
-				text.Ft("\" url=\"").Ft(url);
-				text.Ft("\" properties=\"").Ft(properties);
-				text.Ft("\" compileoptions=\"").Ft(compileOptions);
-				text.Ft("\" connection=\"").Ft(connection);
-				text.Ft("\" restrictuser=\"").Ft(restrictUser);
-				text.Ft("\" restrictrole=\"").Ft(restrictRole);
+				text.Append("<").Append(GetName()).Append(" description=\"").Append(description);
+				text.Append("\" keywords=\"").Append(keywords);
+				text.Append("\" title=\"").Append(title);
+				text.Append("\" treatas=\"").Append(treatAs);
+				text.Append("\" url=\"").Append(url);
+				text.Append("\" properties=\"").Append(properties);
+				text.Append("\" compileoptions=\"").Append(compileOptions);
+				text.Append("\" connection=\"").Append(connection);
+				text.Append("\" restrictuser=\"").Append(restrictUser);
+				text.Append("\" restrictrole=\"").Append(restrictRole);
 				Cursor keys = others.i();
 				while (keys.MoveNext())
 				{
 					string key = (string)keys.GetCurrent();
-					text.Ft("\" ").Ft(key).Ft("=\"").Ft(others.M(key));
+					text.Append("\" ").Append(key).Append("=\"").Append(others.M(key));
 				}
-				text.Ft("\" ");
+				text.Append("\" ");
 				bool skip = validate == -1;
 				if (!skip)
 				{
-					text.Ft("validate=\"").Ft((validate == 1) ? "true" : "false").Ft("\" ");
+					text.Append("validate=\"").Append((validate == 1) ? "true" : "false").Append("\" ");
 				}
-				text.Ft(">");
+				text.Append(">");
 				ItemList children = this.definition.FH();
 				cursor = children.Y();
 				while (cursor.MoveNext())
@@ -163,10 +163,10 @@ namespace Twitter.Connector
 					{
 						ItemWrapper wrapper = (ItemWrapper)child.e;
 						wrapper.g = true;
-						text.Ft(ItemWrapper.o(wrapper, null));
+						text.Append(ItemWrapper.o(wrapper, null));
 					}
 				}
-				text.Ft("</").Ft(GetName()).Ft(">");
+				text.Append("</").Append(GetName()).Append(">");
 				this.operation = new ServiceOperation(GetName(), Helpers.w(this.definition.i.cdl));
 				this.operation.Load(text.ToString());
 			}

@@ -53,20 +53,20 @@ namespace Twitter.Connector
 			String callback = GetCallback();
 			if (!Helpers.X(callback))
 			{
-				F.Ft(callback).Ft("(");
+				F.Append(callback).Append("(");
 			}
 
 			if (this.ODataVersion >= ODataFeedWriter.Version3)
 			{
 				if (this.ODataVersion >= ODataFeedWriter.Version4)
 				{
-					F.Ft("{\"@odata.context\":\"");
+					F.Append("{\"@odata.context\":\"");
 				}
 				else
 				{
-					F.Ft("{\"odata.metadata\":\"");
+					F.Append("{\"odata.metadata\":\"");
 				}
-				F.Ft(base.R).Ft("$metadata#").Ft(StringHelper.StripBrackets(bmx)).Ft("\",");
+				F.Append(base.R).Append("$metadata#").Append(StringHelper.StripBrackets(bmx)).Append("\",");
 				
 				string inlinecount = "";
 				string count = RequestInput.yO("odata:return_count", true);
@@ -87,24 +87,24 @@ namespace Twitter.Connector
 				}
 				if (!StringHelper.IsNullOrEmpty(inlinecount))
 				{
-					F.Ft(inlinecount);
+					F.Append(inlinecount);
 				}
-				F.Ft("\"value\":[");
+				F.Append("\"value\":[");
 			}
             else
             {
                 if (this.ODataVersion == ODataFeedWriter.Version1)
                 {
-                    F.Ft("{\r\n");
-                    F.Ft("");
+                    F.Append("{\r\n");
+                    F.Append("");
                 }
                 else
                 {
-                    F.Ft("{\r\n");
-                    F.Ft("");
-                    F.Ft("\"results\": ");
+                    F.Append("{\r\n");
+                    F.Append("");
+                    F.Append("\"results\": ");
                 }
-                F.Ft("[");
+                F.Append("[");
             }
 
 		}
@@ -122,14 +122,14 @@ namespace Twitter.Connector
                 String callback = GetCallback();
                 if (!Helpers.X(callback))
                 {
-                    F.Ft(callback).Ft("(");
+                    F.Append(callback).Append("(");
                 }
             }
             if (this.rowCount > 0)
             {
-                F.Ft(", ");
+                F.Append(", ");
             }
-            F.Ft("{");
+            F.Append("{");
 
             if (W)
             {
@@ -137,17 +137,17 @@ namespace Twitter.Connector
                 {
                     if (this.ODataVersion >= ODataFeedWriter.Version4)
                     {
-                        F.Ft("\"@odata.context\":\"").Ft(base.R).Ft("$metadata#").Ft(StringHelper.StripBrackets(bmx)).Ft("/$entity\"");
+                        F.Append("\"@odata.context\":\"").Append(base.R).Append("$metadata#").Append(StringHelper.StripBrackets(bmx)).Append("/$entity\"");
                     }
                     else
                     {
-                        F.Ft("\"odata.metadata\":\"").Ft(base.R).Ft("$metadata#").Ft(StringHelper.StripBrackets(bmx)).Ft("/@Element\"");
+                        F.Append("\"odata.metadata\":\"").Append(base.R).Append("$metadata#").Append(StringHelper.StripBrackets(bmx)).Append("/@Element\"");
                     }
                     this.q();
                 }
                 else
                 {
-                    F.Ft("");
+                    F.Append("");
                 }
             }
 
@@ -191,7 +191,7 @@ namespace Twitter.Connector
                     this.q();
                 }
 
-                F.Ft("\"").Ft(relname).Ft("\": ");
+                F.Append("\"").Append(relname).Append("\": ");
                 bool canbeempty = true;
                 TextBuilder bm = new TextBuilder();
                 // Loop through one or many
@@ -218,7 +218,7 @@ namespace Twitter.Connector
 
                 for (int c = 0; c < count; c++)
                 {
-                    bm.Ft("{");
+                    bm.Append("{");
 
                     if (this.ODataVersion < ODataFeedWriter.Version3)
                     {
@@ -259,7 +259,7 @@ namespace Twitter.Connector
 						first = true;
 					}
 
-                    bm.Ft("}");
+                    bm.Append("}");
                     if (c < (count - 1))
                     {
                         U(bm);
@@ -270,22 +270,22 @@ namespace Twitter.Connector
                 {
                     if (StringHelper.ToInt(reltype) == 0)
                     {
-                        F.Ft("[" ).Ft(bm).Ft("]");
+                        F.Append("[" ).Append(bm).Append("]");
                     }
                     else
                     {
-                        F.Ft(bm);
+                        F.Append(bm);
                     }
                 }
                 else
 				{
                     if (StringHelper.ToInt(reltype) == 0)
                     {
-                        F.Ft("[]" );
+                        F.Append("[]" );
                     }
                     else 
                     {
-                        F.Ft("null");
+                        F.Append("null");
                     }
 				}
 				if (this.ODataVersion > ODataFeedWriter.Version2)
@@ -339,9 +339,9 @@ namespace Twitter.Connector
 
 			if (W && this.ODataVersion <= ODataFeedWriter.Version2)
 			{
-				F.Ft("}");
+				F.Append("}");
 			}
-			F.Ft("}");
+			F.Append("}");
 
             // Check to see if we need to flush
             this.j++;
@@ -367,28 +367,28 @@ namespace Twitter.Connector
 					string nexturl = U(pResultset);
 					if (Helpers.X(nexturl))
 					{
-						F.Ft("]}");
+						F.Append("]}");
 					}
 					else
 					{
-						F.Ft("],\r\n");
+						F.Append("],\r\n");
 						if (this.ODataVersion >= ODataFeedWriter.Version4)
 						{
-							F.Ft("\"@odata.nextLink\":\"");
+							F.Append("\"@odata.nextLink\":\"");
 						}
 						else
 						{
-							F.Ft("\"odata.nextLink\":\"");
+							F.Append("\"odata.nextLink\":\"");
 						}
-						F.Ft(nexturl).Ft("\"\r\n}");
+						F.Append(nexturl).Append("\"\r\n}");
 					}
 				}
 				else
 				{
-					F.Ft("\r\n]");
+					F.Append("\r\n]");
 					if (this.ODataVersion == ODataFeedWriter.Version1)
 					{
-						F.Ft("}");
+						F.Append("}");
 					}
 					else
 					{
@@ -399,7 +399,7 @@ namespace Twitter.Connector
 						}
 						if (!Helpers.X(nexturl))
 						{
-							F.Ft(",\r\n\"__next\": \"").Ft(nexturl).Ft("\"");
+							F.Append(",\r\n\"__next\": \"").Append(nexturl).Append("\"");
 						}
 
 						string count = RequestInput.yO("odata:count", true);
@@ -410,11 +410,11 @@ namespace Twitter.Connector
 
 						if (!Helpers.X(count))
 						{
-							F.Ft(",\r\n\"__count\": \"").Ft(count).Ft("\"");
+							F.Append(",\r\n\"__count\": \"").Append(count).Append("\"");
 						}
 
-						F.Ft("\r\n}\r\n");
-						F.Ft("}");
+						F.Append("\r\n}\r\n");
+						F.Append("}");
 					}
 				}
 
@@ -423,7 +423,7 @@ namespace Twitter.Connector
 			String callback = GetCallback();
 			if (!Helpers.X(callback))
 			{
-				F.Ft(");");
+				F.Append(");");
 			}
 
             WW(pResultset);
@@ -453,7 +453,7 @@ namespace Twitter.Connector
 
 		private void WriteMetadata(String name, String type, String uri, TextBuilder output)
 		{
-			output.Ft("\r\n\"").Ft(JsonPayloadWriter.MetadataKey).Ft("\": {\r\n");
+			output.Append("\r\n\"").Append(JsonPayloadWriter.MetadataKey).Append("\": {\r\n");
 
 			if (null != name)
 			{
@@ -461,7 +461,7 @@ namespace Twitter.Connector
 				{
 					uri = C.ToString();
 				}
-				output.Ft("\"").Ft(JsonPayloadWriter.UriPropertyName).Ft("\": \"").Ft(name).Ft(uri).Ft("\"");
+				output.Append("\"").Append(JsonPayloadWriter.UriPropertyName).Append("\": \"").Append(name).Append(uri).Append("\"");
 			}
 
 			if (null != type)
@@ -470,17 +470,17 @@ namespace Twitter.Connector
 				{
 					U(output);
 				}
-				output.Ft("\"").Ft(JsonPayloadWriter.TypePropertyName).Ft("\": \"").Ft(type).Ft("\"\r\n");
+				output.Append("\"").Append(JsonPayloadWriter.TypePropertyName).Append("\": \"").Append(type).Append("\"\r\n");
 			}
 
-			output.Ft("}");
+			output.Append("}");
 		}
 
 		private void RemoveTrailingComma(TextBuilder SC)
 		{
-			if (StringHelper.EqualsOrdinal(", ", StringHelper2.Substring(SC, SC.q() - ", ".Length)))
+			if (StringHelper.EqualsOrdinal(", ", StringHelper2.Substring(SC, SC.Length() - ", ".Length)))
 			{
-				SC.q(SC.q() - ", ".Length, SC.q());
+				SC.Remove(SC.Length() - ", ".Length, SC.Length());
 			}
 		}
 

@@ -24,20 +24,20 @@ namespace Twitter.Connector
 				// output comma 
 				if (entryCount > 0)
 				{
-					F.Ft(",");
+					F.Append(",");
 				}
 
 				if (this.ODataVersion > Version3)
 				{
-					F.Ft("{\"name\":\"").Ft(JsonEscaper.X(pRow.h("odata:name"))).Ft("\",\"kind\":\"").Ft(JsonEscaper.X(pRow.h("odata:kind"))).Ft("\",\"url\":\"").Ft(JsonEscaper.X(StringHelper.StripBrackets(pRow.h("odata:name")))).Ft("\"}");
+					F.Append("{\"name\":\"").Append(JsonEscaper.X(pRow.h("odata:name"))).Append("\",\"kind\":\"").Append(JsonEscaper.X(pRow.h("odata:kind"))).Append("\",\"url\":\"").Append(JsonEscaper.X(StringHelper.StripBrackets(pRow.h("odata:name")))).Append("\"}");
 				}
 				else if (this.ODataVersion > Version2)
 				{
-					F.Ft("{\"name\":\"").Ft(JsonEscaper.X(pRow.h("odata:name"))).Ft("\",\"url\":\"").Ft(JsonEscaper.X(StringHelper.StripBrackets(pRow.h("odata:name")))).Ft("\"}");
+					F.Append("{\"name\":\"").Append(JsonEscaper.X(pRow.h("odata:name"))).Append("\",\"url\":\"").Append(JsonEscaper.X(StringHelper.StripBrackets(pRow.h("odata:name")))).Append("\"}");
 				}
 				else
 				{
-					F.Ft("\"").Ft(JsonEscaper.X(StringHelper.StripBrackets(pRow.h("odata:name")))).Ft("\"");
+					F.Append("\"").Append(JsonEscaper.X(StringHelper.StripBrackets(pRow.h("odata:name")))).Append("\"");
 				}
 				entryCount++;
 
@@ -63,17 +63,17 @@ namespace Twitter.Connector
 		{
 			if (this.ODataVersion >= ServiceDocumentWriter.Version4)
 			{
-				F.Ft("{\"@odata.context\":\""+this.BaseUri+"$metadata\",\"value\":[");
+				F.Append("{\"@odata.context\":\""+this.BaseUri+"$metadata\",\"value\":[");
 			}
 			else if (this.ODataVersion > ServiceDocumentWriter.Version2)
 			{
-				F.Ft("{\"odata.metadata\":\""+this.BaseUri+"$metadata\",\"value\":[");			
+				F.Append("{\"odata.metadata\":\""+this.BaseUri+"$metadata\",\"value\":[");			
 			}
 			else
 			{
-				F.Ft("{\r\n");
-				F.Ft("");
-				F.Ft("\"EntitySets\" : [\r\n");
+				F.Append("{\r\n");
+				F.Append("");
+				F.Append("\"EntitySets\" : [\r\n");
 			}
 		}
 
@@ -81,13 +81,13 @@ namespace Twitter.Connector
 		{
 			if (this.ODataVersion > ServiceDocumentWriter.Version2)
 			{
-				F.Ft("]}");
+				F.Append("]}");
 			}
 			else
 			{
-				F.Ft("\r\n]");
-				F.Ft("\r\n}");
-				F.Ft("\r\n}");
+				F.Append("\r\n]");
+				F.Append("\r\n}");
+				F.Append("\r\n}");
 			}
 		}
 	}

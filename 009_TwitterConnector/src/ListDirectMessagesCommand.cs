@@ -70,19 +70,19 @@ internal class ListDirectMessagesCommand: TwitterConnectorBase, ICommand, IResum
     public string Describe()
       {
       TextBuilder info = new TextBuilder();
-      info.Ft("<mirorel:info desc='Retrieves direct messages that have been received by the authenticated author.'>");
-      info.Ft(AuthInputs);
-      info.Ft("<input name='min_id' desc='Returns results with an ID greater than (that is, more recent than) the specified ID. There are limits to the number of Tweets which can be accessed through the API.' />");
-      info.Ft("<input name='max_id' desc='Returns results with an ID less than (that is, older than) or equal to the specified ID.' />");
-      info.Ft("<input name='nextpagetoken' desc='A universal token representing the next page of results. In this instance we use max_id.' />");
-      info.Ft("<input name='include_entities' desc='Whether or not to include entries.' values='true,false'/>");
-      info.Ft("<input name='skip_status' desc='When set to either true, t or 1 statuses will not be included in the returned user objects.' />");
-      info.Ft(CommonInputs);
-      info.Ft(DirectMessageSchema(""));
-      info.Ft(UserSchema("sender_"));
-      info.Ft(UserSchema("recipient_"));
-      info.Ft(EntitiesSchema(""));
-      info.Ft("</mirorel:info>");
+      info.Append("<mirorel:info desc='Retrieves direct messages that have been received by the authenticated author.'>");
+      info.Append(AuthInputs);
+      info.Append("<input name='min_id' desc='Returns results with an ID greater than (that is, more recent than) the specified ID. There are limits to the number of Tweets which can be accessed through the API.' />");
+      info.Append("<input name='max_id' desc='Returns results with an ID less than (that is, older than) or equal to the specified ID.' />");
+      info.Append("<input name='nextpagetoken' desc='A universal token representing the next page of results. In this instance we use max_id.' />");
+      info.Append("<input name='include_entities' desc='Whether or not to include entries.' values='true,false'/>");
+      info.Append("<input name='skip_status' desc='When set to either true, t or 1 statuses will not be included in the returned user objects.' />");
+      info.Append(CommonInputs);
+      info.Append(DirectMessageSchema(""));
+      info.Append(UserSchema("sender_"));
+      info.Append(UserSchema("recipient_"));
+      info.Append(EntitiesSchema(""));
+      info.Append("</mirorel:info>");
       string result = info.ToString();
       return result;
       }

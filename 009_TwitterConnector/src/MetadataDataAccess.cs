@@ -1777,10 +1777,10 @@ namespace Twitter.Connector {
             var operators = new TextBuilder();
             if (GetOperators() != null) {
                 foreach (string op in GetOperators()) {
-                    if (operators.q() > 0) {
-                        operators.Ft(", ");
+                    if (operators.Length() > 0) {
+                        operators.Append(", ");
                     }
-                    operators.Ft(op);
+                    operators.Append(op);
                 }
             }
             rows.Add(CreateSqlInfoRow("SUPPORTED_OPERATORS", operators.ToString()));
@@ -1871,9 +1871,9 @@ namespace Twitter.Connector {
                         string[] items = (string[])value;
                         for (int j = 0; j < items.Length; j++) {
                             if (j != 0) {
-                                text.Ft(",");
+                                text.Append(",");
                             }
-                            text.Ft(items[j]);
+                            text.Append(items[j]);
                         }
                         rows.Add(CreateOptionRow(Enum.GetName(typeof(DbOptions), option), text.ToString()));
                     }
@@ -1912,10 +1912,10 @@ namespace Twitter.Connector {
             }
             var ret = new TextBuilder();
             foreach (string function in StringHelper.Split(functions, ',')) {
-                if (ret.q() > 0) {
-                    ret.Ft(",");
+                if (ret.Length() > 0) {
+                    ret.Append(",");
                 }
-                ret.Ft(function.Trim().ToUpper());
+                ret.Append(function.Trim().ToUpper());
             }
             return ret.ToString();
         }
@@ -1926,10 +1926,10 @@ namespace Twitter.Connector {
             }
             var ret = new TextBuilder();
             foreach (string function in StringHelper.Split(functions, ',')) {
-                if (ret.q() > 0) {
-                    ret.Ft(",");
+                if (ret.Length() > 0) {
+                    ret.Append(",");
                 }
-                ret.Ft(function.Trim().ToUpper());
+                ret.Append(function.Trim().ToUpper());
             }
             return ret.ToString();
         }
@@ -1940,10 +1940,10 @@ namespace Twitter.Connector {
             }
             var ret = new TextBuilder();
             foreach (string function in StringHelper.Split(functions, ',')) {
-                if (ret.q() > 0) {
-                    ret.Ft(",");
+                if (ret.Length() > 0) {
+                    ret.Append(",");
                 }
-                ret.Ft(function.Trim().ToUpper());
+                ret.Append(function.Trim().ToUpper());
             }
             return ret.ToString();
         }

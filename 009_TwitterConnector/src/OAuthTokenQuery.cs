@@ -57,16 +57,16 @@ namespace Twitter.Connector {
     /// <returns>The help XML for the stored procedure.</returns>
     public string GetDescription() {
       var builder = new TextBuilder();
-      builder.Ft("<mirorel:info                     desc='Gets the OAuth token from Facebook.'>");
-      builder.Ft("<input name='AuthMode'        description='The type of authentication mode to use. Use App for getting authentication tokens via a Windows forms app. Use Web for getting authentication tokens via a Web app.' />");
-      builder.Ft("<input name='AuthToken'       description='The auth token returned by GetOAuthAuthorizationUrl. Only required for the Web auth mode.'/>");
-      builder.Ft("<input name='AuthKey'         description='The AuthKey parameter returned by GetOAuthAuthorizationUrl. Only required for the Web auth mode.'/>");
-      builder.Ft("<input name='Scope'           description='A comma-separated list of permissions to request from the user. Please check the Facebook API for a list of available permissions.'/>");
-      builder.Ft("<input name='Callback_URL'    description='The URL the user will be redirected to after authorizing your application. Only needed when the auth mode is Web. Note that this must match the site URL and app domain you have specified in your Facebook app settings.'/>");
-      builder.Ft("<input name='Verifier'        description='The verifier returned from Facebook after the user has authorized your app to have access to their data. This value will be returned as a parameter to the to the callback URL in GetAuthURL.'/>");
-      builder.Ft("<output name='Token'          description='The access token used for communication with Facebook.'/>");
-      builder.Ft("<output name='Expires'        description='The remaining lifetime on the access token. A -1 denotes that it will not expire.'/>");
-      builder.Ft("</mirorel:info>");
+      builder.Append("<mirorel:info                     desc='Gets the OAuth token from Facebook.'>");
+      builder.Append("<input name='AuthMode'        description='The type of authentication mode to use. Use App for getting authentication tokens via a Windows forms app. Use Web for getting authentication tokens via a Web app.' />");
+      builder.Append("<input name='AuthToken'       description='The auth token returned by GetOAuthAuthorizationUrl. Only required for the Web auth mode.'/>");
+      builder.Append("<input name='AuthKey'         description='The AuthKey parameter returned by GetOAuthAuthorizationUrl. Only required for the Web auth mode.'/>");
+      builder.Append("<input name='Scope'           description='A comma-separated list of permissions to request from the user. Please check the Facebook API for a list of available permissions.'/>");
+      builder.Append("<input name='Callback_URL'    description='The URL the user will be redirected to after authorizing your application. Only needed when the auth mode is Web. Note that this must match the site URL and app domain you have specified in your Facebook app settings.'/>");
+      builder.Append("<input name='Verifier'        description='The verifier returned from Facebook after the user has authorized your app to have access to their data. This value will be returned as a parameter to the to the callback URL in GetAuthURL.'/>");
+      builder.Append("<output name='Token'          description='The access token used for communication with Facebook.'/>");
+      builder.Append("<output name='Expires'        description='The remaining lifetime on the access token. A -1 denotes that it will not expire.'/>");
+      builder.Append("</mirorel:info>");
       var help = builder.ToString();
       return help;
     }

@@ -120,17 +120,17 @@ internal class SendDirectMessageCommand: TwitterConnectorBase, ICommand
     public string Describe()
       {
       TextBuilder info = new TextBuilder();
-      info.Ft("<mirorel:info desc='Sends a direct message from the authenticated user.'>");
-      info.Ft(AuthInputs);
-      info.Ft("<input name='recipient_screen_name' desc='The Twitter screen name to send the message to.' />");
-      info.Ft("<input name='recipient_id' desc='The Twitter id to send the message to.' />");
-      info.Ft("<input name='text' required='true' desc='The text of the message to send.' />");
-      info.Ft(CommonInputs);
-      info.Ft(DirectMessageSchema(""));
-      info.Ft(UserSchema("sender_"));
-      info.Ft(UserSchema("recipient_"));
-      info.Ft(EntitiesSchema(""));
-      info.Ft("</mirorel:info>");
+      info.Append("<mirorel:info desc='Sends a direct message from the authenticated user.'>");
+      info.Append(AuthInputs);
+      info.Append("<input name='recipient_screen_name' desc='The Twitter screen name to send the message to.' />");
+      info.Append("<input name='recipient_id' desc='The Twitter id to send the message to.' />");
+      info.Append("<input name='text' required='true' desc='The text of the message to send.' />");
+      info.Append(CommonInputs);
+      info.Append(DirectMessageSchema(""));
+      info.Append(UserSchema("sender_"));
+      info.Append(UserSchema("recipient_"));
+      info.Append(EntitiesSchema(""));
+      info.Append("</mirorel:info>");
       string result = info.ToString();
       return result;
       }

@@ -38,10 +38,10 @@ namespace Twitter.Connector
 		private TextBuilder BuildExcelRow(string name, string value)
 		{
 			TextBuilder row = new TextBuilder();
-			row.Ft("\n   <Row ss:AutoFitHeight='0'>");
-			row.Ft("\n    <Cell><Data ss:Type='String'>" + Helpers.o(name) + "</Data></Cell>");
-			row.Ft("\n    <Cell><Data ss:Type='String'>" + Helpers.o(value) + "</Data></Cell>");
-			row.Ft("\n   </Row>");
+			row.Append("\n   <Row ss:AutoFitHeight='0'>");
+			row.Append("\n    <Cell><Data ss:Type='String'>" + Helpers.o(name) + "</Data></Cell>");
+			row.Append("\n    <Cell><Data ss:Type='String'>" + Helpers.o(value) + "</Data></Cell>");
+			row.Append("\n   </Row>");
 			return row;
 		}
 
@@ -172,88 +172,88 @@ namespace Twitter.Connector
 			}
 			int resultRow = names.G() + 4;
 			TextBuilder sheet = new TextBuilder();
-			sheet.Ft("\n<?xml version='1.0'?>");
-			sheet.Ft("\n<?mso-application progid='Excel.Sheet'?>");
-			sheet.Ft("\n<Workbook xmlns='urn:schemas-microsoft-com:office:spreadsheet'");
-			sheet.Ft("\n xmlns:o='urn:schemas-microsoft-com:office:office'");
-			sheet.Ft("\n xmlns:x='urn:schemas-microsoft-com:office:excel'");
-			sheet.Ft("\n xmlns:ss='urn:schemas-microsoft-com:office:spreadsheet'");
-			sheet.Ft("");
-			sheet.Ft("\n <DocumentProperties xmlns='urn:schemas-microsoft-com:office:office'>");
-			sheet.Ft("\n  <Author>MelmeTro Excel Generator</Author>");
-			sheet.Ft("\n  <LastAuthor>MelmeTro Excel Generator</LastAuthor>");
-			sheet.Ft("\n  <Created>" + Helpers.o() + "</Created>");
-			sheet.Ft("\n  <Company>MelmeTro</Company>");
-			sheet.Ft("\n  <Version>12.00</Version>");
-			sheet.Ft("\n </DocumentProperties>");
-			sheet.Ft("\n <Styles>");
-			sheet.Ft("\n  <Style ss:ID='s82'>");
-			sheet.Ft("\n   <Borders>");
-			sheet.Ft("\n    <Border ss:Position='Bottom' ss:LineStyle='Continuous' ss:Weight='1' />");
-			sheet.Ft("\n   </Borders>");
-			sheet.Ft("\n   <Font ss:FontName='Calibri' x:Family='Swiss' ss:Size='11' ss:Color='#000000' ss:Bold='1'/>");
-			sheet.Ft("\n  </Style>");
-			sheet.Ft("\n  <Style ss:ID='s83'>");
-			sheet.Ft("\n   <Borders>");
-			sheet.Ft("\n    <Border ss:Position='Bottom' ss:LineStyle='Continuous' ss:Weight='1' />");
-			sheet.Ft("\n   </Borders>");
-			sheet.Ft("\n   <Font ss:FontName='Calibri' x:Family='Swiss' ss:Size='11' ss:Color='#000000' ss:Italic='1'/>");
-			sheet.Ft("\n  </Style>");
-			sheet.Ft("\n </Styles>");
-			sheet.Ft("\n");
-			sheet.Ft("\n <Worksheet ss:Name='" + GetOperationName() + "'>");
-			sheet.Ft("\n  <Names>");
-			sheet.Ft("\n   <NamedRange ss:Name='MelmeTro_Result_Range' ss:RefersTo='=" + GetOperationName() + "!R" + resultRow + "C1:R" + resultRow + "C" + columns + "'/>");
-			sheet.Ft("\n  </Names>");
-			sheet.Ft("\n  <Table ss:ExpandedColumnCount='40' ss:ExpandedRowCount='80' x:FullColumns='1' x:FullRows='1' ss:DefaultRowHeight='15'>");
+			sheet.Append("\n<?xml version='1.0'?>");
+			sheet.Append("\n<?mso-application progid='Excel.Sheet'?>");
+			sheet.Append("\n<Workbook xmlns='urn:schemas-microsoft-com:office:spreadsheet'");
+			sheet.Append("\n xmlns:o='urn:schemas-microsoft-com:office:office'");
+			sheet.Append("\n xmlns:x='urn:schemas-microsoft-com:office:excel'");
+			sheet.Append("\n xmlns:ss='urn:schemas-microsoft-com:office:spreadsheet'");
+			sheet.Append("");
+			sheet.Append("\n <DocumentProperties xmlns='urn:schemas-microsoft-com:office:office'>");
+			sheet.Append("\n  <Author>MelmeTro Excel Generator</Author>");
+			sheet.Append("\n  <LastAuthor>MelmeTro Excel Generator</LastAuthor>");
+			sheet.Append("\n  <Created>" + Helpers.o() + "</Created>");
+			sheet.Append("\n  <Company>MelmeTro</Company>");
+			sheet.Append("\n  <Version>12.00</Version>");
+			sheet.Append("\n </DocumentProperties>");
+			sheet.Append("\n <Styles>");
+			sheet.Append("\n  <Style ss:ID='s82'>");
+			sheet.Append("\n   <Borders>");
+			sheet.Append("\n    <Border ss:Position='Bottom' ss:LineStyle='Continuous' ss:Weight='1' />");
+			sheet.Append("\n   </Borders>");
+			sheet.Append("\n   <Font ss:FontName='Calibri' x:Family='Swiss' ss:Size='11' ss:Color='#000000' ss:Bold='1'/>");
+			sheet.Append("\n  </Style>");
+			sheet.Append("\n  <Style ss:ID='s83'>");
+			sheet.Append("\n   <Borders>");
+			sheet.Append("\n    <Border ss:Position='Bottom' ss:LineStyle='Continuous' ss:Weight='1' />");
+			sheet.Append("\n   </Borders>");
+			sheet.Append("\n   <Font ss:FontName='Calibri' x:Family='Swiss' ss:Size='11' ss:Color='#000000' ss:Italic='1'/>");
+			sheet.Append("\n  </Style>");
+			sheet.Append("\n </Styles>");
+			sheet.Append("\n");
+			sheet.Append("\n <Worksheet ss:Name='" + GetOperationName() + "'>");
+			sheet.Append("\n  <Names>");
+			sheet.Append("\n   <NamedRange ss:Name='MelmeTro_Result_Range' ss:RefersTo='=" + GetOperationName() + "!R" + resultRow + "C1:R" + resultRow + "C" + columns + "'/>");
+			sheet.Append("\n  </Names>");
+			sheet.Append("\n  <Table ss:ExpandedColumnCount='40' ss:ExpandedRowCount='80' x:FullColumns='1' x:FullRows='1' ss:DefaultRowHeight='15'>");
 			for(int i = 0; i < names.G(); i++)
 			{
 				if(i == 0)
 				{
-					sheet.Ft("\n   <Row ss:AutoFitHeight='0'>");
-					sheet.Ft("\n    <Cell ss:StyleID='s82'><Data ss:Type='String'>Input Parameters</Data></Cell>");
-					sheet.Ft("\n    <Cell ss:StyleID='s83'><Data ss:Type='String'>(Please enable data connections to retrieve data from the service.)</Data></Cell>");
+					sheet.Append("\n   <Row ss:AutoFitHeight='0'>");
+					sheet.Append("\n    <Cell ss:StyleID='s82'><Data ss:Type='String'>Input Parameters</Data></Cell>");
+					sheet.Append("\n    <Cell ss:StyleID='s83'><Data ss:Type='String'>(Please enable data connections to retrieve data from the service.)</Data></Cell>");
 					for(int cell = 0; cell < 25; cell++)
 					{
-						sheet.Ft("\n    <Cell ss:StyleID='s83'/>");
+						sheet.Append("\n    <Cell ss:StyleID='s83'/>");
 					}
-					sheet.Ft("\n   </Row>");
+					sheet.Append("\n   </Row>");
 				}
-				sheet.Ft(BuildExcelRow((string)names.V(i), (string)values.V(i)));
+				sheet.Append(BuildExcelRow((string)names.V(i), (string)values.V(i)));
 			}
-			sheet.Ft("\n  </Table>");
-			sheet.Ft("\n  <QueryTable xmlns='urn:schemas-microsoft-com:office:excel'>");
-			sheet.Ft("\n   <RefreshOnFileOpen/>");
-			sheet.Ft("\n   <Name>MelmeTro_Result_Range</Name>");
-			sheet.Ft("\n   <AutoFormatFont/>");
-			sheet.Ft("\n   <AutoFormatPattern/>");
-			sheet.Ft("\n   <QuerySource>");
-			sheet.Ft("\n    <QueryType>Web</QueryType>");
-			sheet.Ft("\n    <EnableRedirections/>");
-			sheet.Ft("\n    <RefreshedInXl9/>");
-			sheet.Ft("\n    <URLString x:HRef='" + url + "'/>");
-			sheet.Ft("\n    <WebPostString>" + postString + "</WebPostString>");
-			sheet.Ft("\n    <HTMLTables>");
-			sheet.Ft("\n     <Number>1</Number>");
-			sheet.Ft("\n    </HTMLTables>");
-			sheet.Ft("\n    <VersionLastEdit>3</VersionLastEdit>");
-			sheet.Ft("\n    <VersionLastRefresh>3</VersionLastRefresh>");
+			sheet.Append("\n  </Table>");
+			sheet.Append("\n  <QueryTable xmlns='urn:schemas-microsoft-com:office:excel'>");
+			sheet.Append("\n   <RefreshOnFileOpen/>");
+			sheet.Append("\n   <Name>MelmeTro_Result_Range</Name>");
+			sheet.Append("\n   <AutoFormatFont/>");
+			sheet.Append("\n   <AutoFormatPattern/>");
+			sheet.Append("\n   <QuerySource>");
+			sheet.Append("\n    <QueryType>Web</QueryType>");
+			sheet.Append("\n    <EnableRedirections/>");
+			sheet.Append("\n    <RefreshedInXl9/>");
+			sheet.Append("\n    <URLString x:HRef='" + url + "'/>");
+			sheet.Append("\n    <WebPostString>" + postString + "</WebPostString>");
+			sheet.Append("\n    <HTMLTables>");
+			sheet.Append("\n     <Number>1</Number>");
+			sheet.Append("\n    </HTMLTables>");
+			sheet.Append("\n    <VersionLastEdit>3</VersionLastEdit>");
+			sheet.Append("\n    <VersionLastRefresh>3</VersionLastRefresh>");
 			for(int i = 0; i < names.G(); i++)
 			{
 				string name = (string)names.V(i);
-				sheet.Ft("\n    <Parameter>");
-				sheet.Ft("\n     <Name>" + Helpers.o(name) + (i + 1) + "</Name>");
-				sheet.Ft("\n     <SQLType>Character</SQLType>");
-				sheet.Ft("\n     <ParameterType>Formula</ParameterType>");
-				sheet.Ft("\n     <Formula>" + GetOperationName() + "!R" + (i + 2) + "C2</Formula>");
-				sheet.Ft("\n     <NonDefaultName/>");
-				sheet.Ft("\n     <RefreshOnChange/>");
-				sheet.Ft("\n    </Parameter>");
+				sheet.Append("\n    <Parameter>");
+				sheet.Append("\n     <Name>" + Helpers.o(name) + (i + 1) + "</Name>");
+				sheet.Append("\n     <SQLType>Character</SQLType>");
+				sheet.Append("\n     <ParameterType>Formula</ParameterType>");
+				sheet.Append("\n     <Formula>" + GetOperationName() + "!R" + (i + 2) + "C2</Formula>");
+				sheet.Append("\n     <NonDefaultName/>");
+				sheet.Append("\n     <RefreshOnChange/>");
+				sheet.Append("\n    </Parameter>");
 			}
-			sheet.Ft("\n   </QuerySource>");
-			sheet.Ft("\n  </QueryTable>");
-			sheet.Ft("\n </Worksheet>");
-			sheet.Ft("\n</Workbook>");
+			sheet.Append("\n   </QuerySource>");
+			sheet.Append("\n  </QueryTable>");
+			sheet.Append("\n </Worksheet>");
+			sheet.Append("\n</Workbook>");
 			return sheet.ToString();
 		}
 
@@ -265,11 +265,11 @@ namespace Twitter.Connector
 			{
 				title = GetOperationName();
 			}
-			html.Ft(HtmlBuilder.B(title));
-			html.Ft("<div data-role=\"page\">\n  <div data-role=\"header\">\n");
-			html.Ft("    <h1>").Ft(title).Ft("</h1>\n");
-			html.Ft("  </div>\n");
-			html.Ft("  <p>").Ft(Description).Ft("</p>\n");
+			html.Append(HtmlBuilder.B(title));
+			html.Append("<div data-role=\"page\">\n  <div data-role=\"header\">\n");
+			html.Append("    <h1>").Append(title).Append("</h1>\n");
+			html.Append("  </div>\n");
+			html.Append("  <p>").Append(Description).Append("</p>\n");
 			TextBuilder required = new TextBuilder();
 			TextBuilder optional = new TextBuilder();
 			for(int i = 0; i < Inputs.G(); i++)
@@ -283,27 +283,27 @@ namespace Twitter.Connector
 				string field = HtmlBuilder.i(argument.f, "id" + i, argument.V, argument.J, argument.L, argument.B);
 				if(argument.j)
 				{
-					required.Ft(field);
+					required.Append(field);
 				}
 				else
 				{
-					optional.Ft(field);
+					optional.Append(field);
 				}
 			}
-			html.Ft("  <form action=\"").Ft(Helpers.i() + "?@phone").Ft("\" method=\"post\">\n");
-			if(required.q() > 0)
+			html.Append("  <form action=\"").Append(Helpers.i() + "?@phone").Append("\" method=\"post\">\n");
+			if(required.Length() > 0)
 			{
-				html.Ft("    <h3>Required Parameters</h3>\n");
-				html.Ft(required);
+				html.Append("    <h3>Required Parameters</h3>\n");
+				html.Append(required);
 			}
-			if(optional.q() > 0)
+			if(optional.Length() > 0)
 			{
-				html.Ft("    <div data-role=\"collapsible\" data-collapsed=\"true\">\n      <h3>Optional Parameters</h3>\n");
-				html.Ft(optional);
-				html.Ft("</div>\n");
+				html.Append("    <div data-role=\"collapsible\" data-collapsed=\"true\">\n      <h3>Optional Parameters</h3>\n");
+				html.Append(optional);
+				html.Append("</div>\n");
 			}
-			html.Ft("    <div data-role=\"fieldcontain\">\n      <button type=\"submit\" data-theme=\"a\">Submit</button>\n    </div>\n  </form>\n");
-			html.Ft(HtmlBuilder.E());
+			html.Append("    <div data-role=\"fieldcontain\">\n      <button type=\"submit\" data-theme=\"a\">Submit</button>\n    </div>\n  </form>\n");
+			html.Append(HtmlBuilder.E());
 			return html.ToString();
 		}
 

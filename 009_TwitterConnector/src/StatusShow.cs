@@ -61,17 +61,17 @@ namespace Twitter.Connector {
     public String DescribeSchema() {
       //Create a new TextBuilder to build the metaData
       TextBuilder returnString = new TextBuilder();
-      returnString.Ft("<mirorel:info desc='Shows a single status message.'>");
-      returnString.Ft(TwitterConnectorBase.AuthInputs);
+      returnString.Append("<mirorel:info desc='Shows a single status message.'>");
+      returnString.Append(TwitterConnectorBase.AuthInputs);
       //PARAMETERS FOR show status
-      returnString.Ft("<input name='id' desc='The id of the status to retrieve.' required='true' />");
-      returnString.Ft(TwitterConnectorBase.CommonInputs);
-      returnString.Ft("<input name='trim_user' desc='When set to true, each tweet returned in a timeline will include a user object including only the status authors numerical ID.' values='true,false' default='false' />");
-      returnString.Ft("<input name='include_entities' desc='When set to true, each tweet will include a node called \"entities,\". This node offers a variety of metadata about the tweet in a discreet structure, including: user_mentions, urls, and hashtags.' values='true,false' default='false' />");
-      returnString.Ft(TwitterConnectorBase.StatusSchema( ""));
-      returnString.Ft(TwitterConnectorBase.EntitiesSchema( ""));
-      returnString.Ft(TwitterConnectorBase.UserSchema("from_user_"));
-      returnString.Ft("</mirorel:info>");
+      returnString.Append("<input name='id' desc='The id of the status to retrieve.' required='true' />");
+      returnString.Append(TwitterConnectorBase.CommonInputs);
+      returnString.Append("<input name='trim_user' desc='When set to true, each tweet returned in a timeline will include a user object including only the status authors numerical ID.' values='true,false' default='false' />");
+      returnString.Append("<input name='include_entities' desc='When set to true, each tweet will include a node called \"entities,\". This node offers a variety of metadata about the tweet in a discreet structure, including: user_mentions, urls, and hashtags.' values='true,false' default='false' />");
+      returnString.Append(TwitterConnectorBase.StatusSchema( ""));
+      returnString.Append(TwitterConnectorBase.EntitiesSchema( ""));
+      returnString.Append(TwitterConnectorBase.UserSchema("from_user_"));
+      returnString.Append("</mirorel:info>");
       string xmlMetaData = returnString.ToString();
       return xmlMetaData;
     }

@@ -140,20 +140,20 @@ namespace Twitter.Connector {
     public String DescribeSchema() {
       //Create a new TextBuilder to build the metaData
       TextBuilder returnString = new TextBuilder();
-      returnString.Ft("<mirorel:info desc='Updates an authors status. Authentication required.'>");
-      returnString.Ft(TwitterConnectorBase.AuthInputs);
+      returnString.Append("<mirorel:info desc='Updates an authors status. Authentication required.'>");
+      returnString.Append(TwitterConnectorBase.AuthInputs);
       //PARAMETERS FOR update status
-      returnString.Ft("<input name='text' desc='The text of the new status. (Up to 140 characters.)' required='true'/>");
-      returnString.Ft("<input name='trim_user' desc='When set to true, each tweet returned in a timeline will include a user object including only the status authors numerical ID.' values='true,false' default='false' />");
-      returnString.Ft("<input name='in_reply_to_status_id' desc='The ID of an existing status that the update is in reply to. ' />");
-      returnString.Ft("<input name='lat' desc='The latitude of the location this tweet refers to. This parameter will be ignored unless it is inside the range -90.0 to +90.0 (North is positive) inclusive. It will also be ignored if there is not a corresponding long parameter.' />");
-      returnString.Ft("<input name='long' desc='The longitude of the location this tweet refers to. The valid ranges for longitude are -180.0 to +180.0 (East is positive) inclusive. This parameter will be ignored if outside that range, if it is not a number, if geo_enabled is disabled, or if there not a corresponding lat parameter.' />");
-      returnString.Ft("<input name='place_id' desc='A place in the world. These IDs can be retrieved from geo/reverse_geocode. ' />");
-      returnString.Ft("<input name='display_coordinates' desc='Whether or not to put a pin on the exact coordinates a tweet has been sent from. ' values='true,false' default='false' />");
+      returnString.Append("<input name='text' desc='The text of the new status. (Up to 140 characters.)' required='true'/>");
+      returnString.Append("<input name='trim_user' desc='When set to true, each tweet returned in a timeline will include a user object including only the status authors numerical ID.' values='true,false' default='false' />");
+      returnString.Append("<input name='in_reply_to_status_id' desc='The ID of an existing status that the update is in reply to. ' />");
+      returnString.Append("<input name='lat' desc='The latitude of the location this tweet refers to. This parameter will be ignored unless it is inside the range -90.0 to +90.0 (North is positive) inclusive. It will also be ignored if there is not a corresponding long parameter.' />");
+      returnString.Append("<input name='long' desc='The longitude of the location this tweet refers to. The valid ranges for longitude are -180.0 to +180.0 (East is positive) inclusive. This parameter will be ignored if outside that range, if it is not a number, if geo_enabled is disabled, or if there not a corresponding lat parameter.' />");
+      returnString.Append("<input name='place_id' desc='A place in the world. These IDs can be retrieved from geo/reverse_geocode. ' />");
+      returnString.Append("<input name='display_coordinates' desc='Whether or not to put a pin on the exact coordinates a tweet has been sent from. ' values='true,false' default='false' />");
 
-      returnString.Ft(TwitterConnectorBase.CommonInputs);
-      returnString.Ft(TwitterConnectorBase.StatusSchema( ""));
-      returnString.Ft("</mirorel:info>");
+      returnString.Append(TwitterConnectorBase.CommonInputs);
+      returnString.Append(TwitterConnectorBase.StatusSchema( ""));
+      returnString.Append("</mirorel:info>");
       string xmlMetaData = returnString.ToString();
       return xmlMetaData;
     }

@@ -27,9 +27,9 @@ namespace Twitter.Connector
             for (int i = 0; i < pattern.Length; i++)
             {
                 char c = pattern[i];
-                if (c == '\\' && i + 1 < pattern.Length) { i++; if (plain != null) plain.Ft(pattern[i]); continue; }
+                if (c == '\\' && i + 1 < pattern.Length) { i++; if (plain != null) plain.Append(pattern[i]); continue; }
                 if (c == '%' || c == '_') return true;
-                if (plain != null) plain.Ft(c);
+                if (plain != null) plain.Append(c);
             }
             return false;
         }

@@ -93,27 +93,27 @@ namespace Twitter.Connector {
     public String DescribeSchema() {
       //Create a new TextBuilder to build the metaData
       TextBuilder returnString = new TextBuilder();
-      returnString.Ft("<mirorel:info desc='Shows the trending topics.'>");
-      returnString.Ft(TwitterConnectorBase.AuthInputs);
+      returnString.Append("<mirorel:info desc='Shows the trending topics.'>");
+      returnString.Append(TwitterConnectorBase.AuthInputs);
       //PARAMETERS FOR trends
-      returnString.Ft("<input name='latitude' desc='The latitude to look for trends in.' default='40.7142' />");
-      returnString.Ft("<input name='longitude' desc='The longitude to look for trends in.' default='-74.0064' />");
-      returnString.Ft("<input name='woeid' desc='A Where On Earth id for the location. Input this to keep from making an extra request to get the woeid from Twitter each time.' />");
-      returnString.Ft(TwitterConnectorBase.CommonInputs);
-      returnString.Ft("<output name=id              desc='A unique id of the topic in the format Date | #.'/>");
-      returnString.Ft("<output name=woeid           desc='A Where On Earth id for the location. Input this to keep from making an extra request to get the woeid from Twitter each time.'/>");
-      returnString.Ft("<output name=date            desc='Date the topic is trending.'/>");
-      returnString.Ft("<output name=country         desc='The country the topic is trending in.'/>");
-      returnString.Ft("<output name=countryCode     desc='The contry code the topic is trending in.'/>");
-      returnString.Ft("<output name=topic           desc='The trending topic.'/>");
-      returnString.Ft("<output name=search_terms    desc='The search terms you would need to search for this trending topic.'/>");
-      returnString.Ft("<output name=events          desc='Any events associated with the topic.'/>");
-      returnString.Ft("<output name=url             desc='A url to the Twitter seach for this topic.'/>");
-      returnString.Ft("<output name=latitude        desc='The latitude where trends are being searched for.'/>");
-      returnString.Ft("<output name=longitude       desc='The longitude where trends are being searched for.'/>");
-      returnString.Ft("<output name=promoted_content  desc='Any promoted content that is associated with the topic.'/>");
+      returnString.Append("<input name='latitude' desc='The latitude to look for trends in.' default='40.7142' />");
+      returnString.Append("<input name='longitude' desc='The longitude to look for trends in.' default='-74.0064' />");
+      returnString.Append("<input name='woeid' desc='A Where On Earth id for the location. Input this to keep from making an extra request to get the woeid from Twitter each time.' />");
+      returnString.Append(TwitterConnectorBase.CommonInputs);
+      returnString.Append("<output name=id              desc='A unique id of the topic in the format Date | #.'/>");
+      returnString.Append("<output name=woeid           desc='A Where On Earth id for the location. Input this to keep from making an extra request to get the woeid from Twitter each time.'/>");
+      returnString.Append("<output name=date            desc='Date the topic is trending.'/>");
+      returnString.Append("<output name=country         desc='The country the topic is trending in.'/>");
+      returnString.Append("<output name=countryCode     desc='The contry code the topic is trending in.'/>");
+      returnString.Append("<output name=topic           desc='The trending topic.'/>");
+      returnString.Append("<output name=search_terms    desc='The search terms you would need to search for this trending topic.'/>");
+      returnString.Append("<output name=events          desc='Any events associated with the topic.'/>");
+      returnString.Append("<output name=url             desc='A url to the Twitter seach for this topic.'/>");
+      returnString.Append("<output name=latitude        desc='The latitude where trends are being searched for.'/>");
+      returnString.Append("<output name=longitude       desc='The longitude where trends are being searched for.'/>");
+      returnString.Append("<output name=promoted_content  desc='Any promoted content that is associated with the topic.'/>");
 
-      returnString.Ft("</mirorel:info>");
+      returnString.Append("</mirorel:info>");
       string xmlMetaData = returnString.ToString();
       return xmlMetaData;
     }

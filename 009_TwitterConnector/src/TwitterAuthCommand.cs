@@ -8,20 +8,20 @@ internal class TwitterAuthCommand : ICommand
 {
     public string Describe() {
         TextBuilder stringBuilder = new TextBuilder();
-        stringBuilder.Ft("<mirorel:info desc=\'Authenticate to Twitter service. Gets the XAuth Token and Secret key associated with the User and Password provided.\'>");
-        stringBuilder.Ft(TwitterConnectorBase.UserInputs);
-        stringBuilder.Ft(TwitterConnectorBase.PasswordInput);
-        stringBuilder.Ft("<input name=\'callbackurl\' desc=\'The url Twitter should return to after going through the authorization prompt\'/>");
-        stringBuilder.Ft("<input name=\'verifier\' desc=\'The verifier code. Only available for OAUTH v1.0.\'/>");
-        stringBuilder.Ft("<input name=\'authtoken\' desc=\'The request token. Only available for OAUTH v1.0.\'/>");
-        stringBuilder.Ft("<input name=\'secret_key\' desc=\'The request token secret. Only available for OAUTH v1.0.\'/>");
-        stringBuilder.Ft("<input name=\'oauth_client_id\' desc=\'The consumer key for your twitter app.\'/>");
-        stringBuilder.Ft("<input name=\'oauth_client_secret\' desc=\'The consumer secret key for your twitter app.\'/>");
-        stringBuilder.Ft("<input name=\'authmode\' desc=\'Enter either APP or WEB. The mode to get auth request. If you choose the App mode, you do not need specify the verifier, token, secret_key both. It will launch your browser and auth your account. Only available for OAUTH v1.0.\' def=\'APP\'/>");
-        stringBuilder.Ft("<input name=\'use_app_only_authentication\' desc=\'Boolean indicating if you retrieving a token for an Application Only Login.\' default=\'false\'/>");
-        stringBuilder.Ft(TwitterConnectorBase.CommonInputs);
-        stringBuilder.Ft(TwitterConnectorBase.AuthOutputs);
-        stringBuilder.Ft("</mirorel:info>");
+        stringBuilder.Append("<mirorel:info desc=\'Authenticate to Twitter service. Gets the XAuth Token and Secret key associated with the User and Password provided.\'>");
+        stringBuilder.Append(TwitterConnectorBase.UserInputs);
+        stringBuilder.Append(TwitterConnectorBase.PasswordInput);
+        stringBuilder.Append("<input name=\'callbackurl\' desc=\'The url Twitter should return to after going through the authorization prompt\'/>");
+        stringBuilder.Append("<input name=\'verifier\' desc=\'The verifier code. Only available for OAUTH v1.0.\'/>");
+        stringBuilder.Append("<input name=\'authtoken\' desc=\'The request token. Only available for OAUTH v1.0.\'/>");
+        stringBuilder.Append("<input name=\'secret_key\' desc=\'The request token secret. Only available for OAUTH v1.0.\'/>");
+        stringBuilder.Append("<input name=\'oauth_client_id\' desc=\'The consumer key for your twitter app.\'/>");
+        stringBuilder.Append("<input name=\'oauth_client_secret\' desc=\'The consumer secret key for your twitter app.\'/>");
+        stringBuilder.Append("<input name=\'authmode\' desc=\'Enter either APP or WEB. The mode to get auth request. If you choose the App mode, you do not need specify the verifier, token, secret_key both. It will launch your browser and auth your account. Only available for OAUTH v1.0.\' def=\'APP\'/>");
+        stringBuilder.Append("<input name=\'use_app_only_authentication\' desc=\'Boolean indicating if you retrieving a token for an Application Only Login.\' default=\'false\'/>");
+        stringBuilder.Append(TwitterConnectorBase.CommonInputs);
+        stringBuilder.Append(TwitterConnectorBase.AuthOutputs);
+        stringBuilder.Append("</mirorel:info>");
         return stringBuilder.ToString();
     }
 

@@ -36,10 +36,10 @@ namespace Twitter.Connector{
         
       public string GetMirorelInfo() {
         TextBuilder info = new TextBuilder();
-        info.Ft("<mirorel:info                     desc='Tests the connection to Twitter.'>");
-        info.Ft("<input name='*'               desc='No input should be necessary.' />");
-        info.Ft("<output name='*'              desc='No output should be necessary.' />");
-        info.Ft("</mirorel:info>");
+        info.Append("<mirorel:info                     desc='Tests the connection to Twitter.'>");
+        info.Append("<input name='*'               desc='No input should be necessary.' />");
+        info.Append("<output name='*'              desc='No output should be necessary.' />");
+        info.Append("</mirorel:info>");
         string result = info.ToString();
         return result;
       }

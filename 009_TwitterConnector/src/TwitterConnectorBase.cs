@@ -429,9 +429,9 @@ namespace Twitter.Connector
 				// the ASCII set and is always encoded.
 				bool reserved = "abcdefghijklmnopqrstuvwxyzABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789-_.~".IndexOf(ch) < 0;
 				if (!reserved) {
-					builder.Ft(ch);
+					builder.Append(ch);
 				} else {
-					builder.Ft("%" + Convert.ToString(current > 0 ? current : current + 256, 16).ToUpper().PadLeft(2, '0'));
+					builder.Append("%" + Convert.ToString(current > 0 ? current : current + 256, 16).ToUpper().PadLeft(2, '0'));
 				}
 				index++;
 			}

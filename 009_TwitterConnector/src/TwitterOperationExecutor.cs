@@ -353,7 +353,7 @@ namespace Twitter.Connector{
           }
           if (StringHelper.ParseBoolean(this.columns[index].GetExtraInfo("other:metric"), false)) {
             // Builds a comma list without a leading comma, e.g. columns a and b give "a,b".
-            metrics.Ft(metrics.q() == 0 ? outputName : "," + outputName);
+            metrics.Append(metrics.Length() == 0 ? outputName : "," + outputName);
           }
           // A column default is applied only when the request has no value under that name
           // already.
@@ -445,12 +445,12 @@ namespace Twitter.Connector{
       }
       public string GetMirorelInfo() {
         TextBuilder info = new TextBuilder();
-        info.Ft("<mirorel:info                     desc='Performas a TwitterOps Operation.'>");
-        info.Ft("<input name='operationname'   desc='The name of the TwitterOps operation being performed.' required='true' />");
-        info.Ft("<input name='*'               desc='Inputs may vary for various operations.' />");
-        info.Ft("<output name='id'             desc='Id of the returned entity.' />");
-        info.Ft("<output name='*'              desc='Entities may be returned with many values.' />");
-        info.Ft("</mirorel:info>");
+        info.Append("<mirorel:info                     desc='Performas a TwitterOps Operation.'>");
+        info.Append("<input name='operationname'   desc='The name of the TwitterOps operation being performed.' required='true' />");
+        info.Append("<input name='*'               desc='Inputs may vary for various operations.' />");
+        info.Append("<output name='id'             desc='Id of the returned entity.' />");
+        info.Append("<output name='*'              desc='Entities may be returned with many values.' />");
+        info.Append("</mirorel:info>");
         string result = info.ToString();
         return result;
         }

@@ -74,12 +74,12 @@ namespace Twitter.Connector
                                     if (builder == null) {
                                         builder = new TextBuilder();
                                     } else {
-                                        builder.Ft(", ");
+                                        builder.Append(", ");
                                     }
                                     if (columnInfo != null) {
-                                        builder.Ft(MessageFormatter.E("[Parameter Column:{0}, DataType:{1}, Value:{2}]", columnInfo.GetColumnName(), columnInfo.GetDataType(), (value == null) ? "<NULL>" : value));
+                                        builder.Append(MessageFormatter.E("[Parameter Column:{0}, DataType:{1}, Value:{2}]", columnInfo.GetColumnName(), columnInfo.GetDataType(), (value == null) ? "<NULL>" : value));
                                     } else {
-                                        builder.Ft(MessageFormatter.E("[Parameter Column:{0}, DataType:{1}, Value:{2}]", parameter.GetName(), "<UNKNOWN>", "<NULL>"));
+                                        builder.Append(MessageFormatter.E("[Parameter Column:{0}, DataType:{1}, Value:{2}]", parameter.GetName(), "<UNKNOWN>", "<NULL>"));
                                     }
                                 }
                             }

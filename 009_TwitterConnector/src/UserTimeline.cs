@@ -85,20 +85,20 @@ namespace Twitter.Connector {
     public String DescribeSchema() {
       //Create a new TextBuilder to build the metaData
       TextBuilder returnString = new TextBuilder();
-      returnString.Ft("<mirorel:info desc='Retrieves a timeline for the authenticated user or id. Only the most recent 3,200 tweets may be returned using this method.'>");
-      returnString.Ft(TwitterConnectorBase.AuthInputs);
-      returnString.Ft("<input name='user_id' desc='The ID of the user to return results for. Helpful for distinguishing when a valid user ID is also a valid screen name.' />");
-      returnString.Ft("<input name='screen_name' desc='The screen name of the user to return results for. Helpful for distinguishing when a valid screen name is also a user ID. ' />");
-      returnString.Ft("<input name='min_id' desc='Returns results with an ID greater than (that is, more recent than) the specified ID. There are limits to the number of Tweets which can be accessed through the API.' />");
-      returnString.Ft("<input name='max_id' desc='Returns results with an ID less than (that is, older than) or equal to the specified ID. ' />");
-      returnString.Ft("<input name='nextpagetoken' desc='A universal token representing the next page of results. In this instance we use max_id.' />");
-      returnString.Ft("<input name='trim_user' desc='When set to true, each tweet returned in a timeline will include a user object including only the status authors numerical ID. Default false.' values='true,false' default='false' />");
-      returnString.Ft("<input name='include_retweets' desc='When set to true, the timeline will contain native retweets (if they exist) in addition to the standard stream of tweets. The output format of retweeted tweets is identical to the representation you see in home_timeline. Default true.' values='true,false' default='true' />");
-      returnString.Ft(TwitterConnectorBase.CommonInputs);
-      returnString.Ft(TwitterConnectorBase.StatusSchema( ""));
-      returnString.Ft(TwitterConnectorBase.EntitiesSchema( ""));
-      returnString.Ft(TwitterConnectorBase.UserSchema("from_user_"));
-      returnString.Ft("</mirorel:info>");
+      returnString.Append("<mirorel:info desc='Retrieves a timeline for the authenticated user or id. Only the most recent 3,200 tweets may be returned using this method.'>");
+      returnString.Append(TwitterConnectorBase.AuthInputs);
+      returnString.Append("<input name='user_id' desc='The ID of the user to return results for. Helpful for distinguishing when a valid user ID is also a valid screen name.' />");
+      returnString.Append("<input name='screen_name' desc='The screen name of the user to return results for. Helpful for distinguishing when a valid screen name is also a user ID. ' />");
+      returnString.Append("<input name='min_id' desc='Returns results with an ID greater than (that is, more recent than) the specified ID. There are limits to the number of Tweets which can be accessed through the API.' />");
+      returnString.Append("<input name='max_id' desc='Returns results with an ID less than (that is, older than) or equal to the specified ID. ' />");
+      returnString.Append("<input name='nextpagetoken' desc='A universal token representing the next page of results. In this instance we use max_id.' />");
+      returnString.Append("<input name='trim_user' desc='When set to true, each tweet returned in a timeline will include a user object including only the status authors numerical ID. Default false.' values='true,false' default='false' />");
+      returnString.Append("<input name='include_retweets' desc='When set to true, the timeline will contain native retweets (if they exist) in addition to the standard stream of tweets. The output format of retweeted tweets is identical to the representation you see in home_timeline. Default true.' values='true,false' default='true' />");
+      returnString.Append(TwitterConnectorBase.CommonInputs);
+      returnString.Append(TwitterConnectorBase.StatusSchema( ""));
+      returnString.Append(TwitterConnectorBase.EntitiesSchema( ""));
+      returnString.Append(TwitterConnectorBase.UserSchema("from_user_"));
+      returnString.Append("</mirorel:info>");
       string xmlMetaData = returnString.ToString();
       return xmlMetaData;
     }

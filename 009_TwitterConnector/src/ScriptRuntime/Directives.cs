@@ -268,7 +268,7 @@ namespace Twitter.Connector
 
         public void U(string name)
         {
-            text.Ft(name);
+            text.Append(name);
         }
 
         public override string ToString()
@@ -282,25 +282,25 @@ namespace Twitter.Connector
     {
         public ExecutionWriter S(ItemDefinition definition)
         {
-            text.Ft("<").Ft(definition.Name ?? "");
+            text.Append("<").Append(definition.Name ?? "");
             for (int n = 0; n < definition.W.G(); n++)
             {
                 AttributeNode attribute = (AttributeNode)definition.W.h(n);
-                text.Ft(" ").Ft(attribute.V()).Ft("=\"").Ft(attribute.C()).Ft("\"");
+                text.Append(" ").Append(attribute.V()).Append("=\"").Append(attribute.C()).Append("\"");
             }
-            text.Ft(">");
+            text.Append(">");
             return this;
         }
 
         public ExecutionWriter J(string line)
         {
-            text.Ft(line);
+            text.Append(line);
             return this;
         }
 
         public ExecutionWriter C()
         {
-            text.Ft("\n");
+            text.Append("\n");
             return this;
         }
     }

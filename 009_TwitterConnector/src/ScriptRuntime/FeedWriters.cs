@@ -125,7 +125,7 @@ namespace Twitter.Connector
             C = new TextBuilder();
             string key = row.h("odata:key");
             if (!Helpers.X(key))
-                C.Ft("(").Ft(key).Ft(")");
+                C.Append("(").Append(key).Append(")");
         }
 
         /// <summary>The column of a name: its FeedColumn, or the name itself as a string.</summary>
@@ -165,7 +165,7 @@ namespace Twitter.Connector
         public void WriteError(ExecutionContext context, ConnectorException error)
         {
             BeginEntry(context, error);
-            F.Ft("{\"error\":{\"message\":\"").Ft(JsonEscaper.X(ErrorFormatter.r(error))).Ft("\"}}");
+            F.Append("{\"error\":{\"message\":\"").Append(JsonEscaper.X(ErrorFormatter.r(error))).Append("\"}}");
             WW(context);
         }
 
@@ -210,7 +210,7 @@ namespace Twitter.Connector
 
         public void WriteError(ExecutionContext context, ConnectorException error)
         {
-            F.Ft(ErrorFormatter.r(error));
+            F.Append(ErrorFormatter.r(error));
             WW(context);
         }
 

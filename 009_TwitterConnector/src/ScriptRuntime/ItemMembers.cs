@@ -172,14 +172,14 @@ namespace Twitter.Connector
 
     internal partial class TextBuilder
     {
-        public TextBuilder Ft(TextBuilder text)
+        public TextBuilder Append(TextBuilder text)
         {
             sb.Append(text.ToString());
             return this;
         }
 
         /// <summary>Removes the characters from start up to end.</summary>
-        public void q(int start, int end)
+        public void Remove(int start, int end)
         {
             sb.Remove(start, end - start);
         }

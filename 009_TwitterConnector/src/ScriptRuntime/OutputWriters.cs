@@ -43,7 +43,7 @@ namespace Twitter.Connector
         /// <summary>Writes the text held so far to the response and empties it.</summary>
         protected internal void WW(ExecutionContext context)
         {
-            if (F.q() == 0)
+            if (F.Length() == 0)
                 return;
             if (context.Response != null)
             {
@@ -77,24 +77,24 @@ namespace Twitter.Connector
         /// <summary>Writes one property "name": value, quoted unless it is a number or a boolean.</summary>
         protected internal void f(string name, string type, string value, TextBuilder text)
         {
-            text.Ft("\"").Ft(JsonEscaper.X(name)).Ft("\": ");
+            text.Append("\"").Append(JsonEscaper.X(name)).Append("\": ");
             if (value == null)
             {
-                text.Ft("null");
+                text.Append("null");
                 return;
             }
             string t = (type ?? "").ToLower();
             bool bare = t == "bool" || t == "boolean" || t == "int" || t == "integer" || t == "long"
                 || t == "double" || t == "decimal" || t == "float" || t == "number";
             if (bare && value.Length > 0)
-                text.Ft(value.ToLower() == "true" || value.ToLower() == "false" ? value.ToLower() : value);
+                text.Append(value.ToLower() == "true" || value.ToLower() == "false" ? value.ToLower() : value);
             else
-                text.Ft("\"").Ft(JsonEscaper.X(value)).Ft("\"");
+                text.Append("\"").Append(JsonEscaper.X(value)).Append("\"");
         }
 
         protected internal void U(TextBuilder text)
         {
-            text.Ft(",");
+            text.Append(",");
         }
 
         protected internal virtual string GetContentType(ExecutionContext context)
