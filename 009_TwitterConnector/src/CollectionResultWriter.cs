@@ -19,9 +19,9 @@ namespace Twitter.Connector
             if (bmw != null)
             {
                 bna.Clear();
-                for (int o = 0; o < bmw.bqx.G(); o++)
+                for (int o = 0; o < bmw.bqx.Count(); o++)
                 {
-                    OperationArgument MT = (OperationArgument)bmw.bqx.h(o);
+                    OperationArgument MT = (OperationArgument)bmw.bqx.Get(o);
                     string param = MT.f;
                     string paramValue = MT.K;
                     if (StringHelper.IsNullOrEmpty(paramValue))
@@ -37,7 +37,7 @@ namespace Twitter.Connector
 
         public override void WriteResponseBody(ExecutionContext pResultset)
         {
-            if (!this.l && bmw != null && (bmw.bqx == null || bmw.bqx.G() == 0) && this.q <= 0)
+            if (!this.l && bmw != null && (bmw.bqx == null || bmw.bqx.Count() == 0) && this.q <= 0)
             {
                 Item output = pResultset.GetItem("_response");
                 if (output != null)

@@ -90,7 +90,7 @@ namespace Twitter.Connector
     }
 
     /// <summary>
-    /// List of objects: G is the count, h the item at an index.
+    /// List of objects: Count is the count, Get the item at an index.
     /// </summary>
     internal partial class ItemList
     {
@@ -121,12 +121,12 @@ namespace Twitter.Connector
             return items.Contains(item);
         }
 
-        public int G()
+        public int Count()
         {
             return items.Count;
         }
 
-        public object h(int index)
+        public object Get(int index)
         {
             return items[index];
         }

@@ -227,18 +227,18 @@ namespace Twitter.Connector
 					handler.N(this, parameters);
 				}
 				rows = handler.w();
-				skip = rows == null || rows.G() <= 1;
+				skip = rows == null || rows.Count() <= 1;
 				if (!skip)
 				{
 					skip = parameters != null || output == null;
 					if (!skip)
 					{
-						output.ys((Item)rows.h(0), true);
+						output.ys((Item)rows.Get(0), true);
 					}
 					int index = 1;
-					while (index < rows.G())
+					while (index < rows.Count())
 					{
-						results.Add(rows.V(index));
+						results.Add(rows.Get(index));
 						index++;
 					}
 				}
@@ -691,10 +691,10 @@ namespace Twitter.Connector
 			ItemList names = input.M("*");
 			bool formatGiven = false;
 			int index = 0;
-			while (index < names.G())
+			while (index < names.Count())
 			{
-				string name = (string)names.V(index);
-				string value = (string)input.yQ(name, true).V(0);
+				string name = (string)names.Get(index);
+				string value = (string)input.yQ(name, true).Get(0);
 				bool skip = !name.StartsWith("@");
 				if (!skip)
 				{
@@ -795,7 +795,7 @@ namespace Twitter.Connector
 																	skip = values == null;
 																	if (!skip)
 																	{
-																		value = (string)values.V(0);
+																		value = (string)values.Get(0);
 																	}
 																}
 																skip = !Helpers.X(value);
@@ -805,7 +805,7 @@ namespace Twitter.Connector
 																	skip = values == null;
 																	if (!skip)
 																	{
-																		value = (string)values.V(0);
+																		value = (string)values.Get(0);
 																	}
 																}
 																skip = !Helpers.X(value);

@@ -23,7 +23,7 @@ namespace Twitter.Connector
 			string restrictRole = "";
 			IndexTable<string, string> others = new IndexTable<string, string>();
 			ItemLoader.G(this.definition.FF());
-			Cursor cursor = this.definition.W.Y();
+			Cursor cursor = this.definition.W.GetCursor();
 			while (cursor.MoveNext())
 			{
 				AttributeNode attribute = (AttributeNode)cursor.GetCurrent();
@@ -154,7 +154,7 @@ namespace Twitter.Connector
 				}
 				text.Append(">");
 				ItemList children = this.definition.FH();
-				cursor = children.Y();
+				cursor = children.GetCursor();
 				while (cursor.MoveNext())
 				{
 					ItemDefinition child = (ItemDefinition)cursor.GetCurrent();

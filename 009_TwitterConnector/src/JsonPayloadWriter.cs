@@ -173,7 +173,7 @@ namespace Twitter.Connector
 				
 				// Find out what fields we should output for this type
                 ItemList mdfields = (ItemList)metadata.M(tablename + ":*");
-                if (mdfields.G() <= 0)
+                if (mdfields.Count() <= 0)
                 {
                     continue; // no need; nothing to do
                 }
@@ -195,12 +195,12 @@ namespace Twitter.Connector
                 bool canbeempty = true;
                 TextBuilder bm = new TextBuilder();
                 // Loop through one or many
-                String[] columns = new String[mdfields.G()];
-                String[] values = new String[mdfields.G()];
-                String[] types = new String[mdfields.G()];
-                for (int m = 0; m < mdfields.G(); m++)
+                String[] columns = new String[mdfields.Count()];
+                String[] values = new String[mdfields.Count()];
+                String[] types = new String[mdfields.Count()];
+                for (int m = 0; m < mdfields.Count(); m++)
                 {
-					string fullname = mdfields.h(m).ToString();
+					string fullname = mdfields.Get(m).ToString();
                     if (selectFields != null && !selectFields.Contains(fullname))
                     {
                         continue;
@@ -237,7 +237,7 @@ namespace Twitter.Connector
                     }
 
 					bool first = false;
-					for (int a = 0; a < mdfields.G(); a++)
+					for (int a = 0; a < mdfields.Count(); a++)
 					{
 						// Check if we should output this column
 						if (null == columns[a])
@@ -296,7 +296,7 @@ namespace Twitter.Connector
 			
 			bool foundOne = false;
 			ItemList srsrow = null;
-			Cursor i = (bnc) ? pRow.yZ(null, false).Y() : bna.GetCursor();
+			Cursor i = (bnc) ? pRow.yZ(null, false).GetCursor() : bna.GetCursor();
 			while (i.MoveNext())
 			{
 				string key = (string)i.GetCurrent();
@@ -327,7 +327,7 @@ namespace Twitter.Connector
 				{
 					key = kv.Y;
 				}
-				this.q(key, type, (srsrow == null ? null : (string)srsrow.V(0)));
+				this.q(key, type, (srsrow == null ? null : (string)srsrow.Get(0)));
 
 				foundOne = true;
 			}

@@ -45,8 +45,8 @@ namespace Twitter.Connector {
 
       // Rows collected through CollectResponse during the auth call are written out. When a token
       // was supplied, Rows stays empty and only the row above is written.
-      for (int index = 0; index < Rows.G(); index++) {
-        Item source = (Item) this.Rows.h(index);
+      for (int index = 0; index < Rows.Count(); index++) {
+        Item source = (Item) this.Rows.Get(index);
         Item target = ((RecordAdapter)(object) this.Context.Wn()).B();                    //write a new one
         target.X(source.i());
         this.Context.Ws();

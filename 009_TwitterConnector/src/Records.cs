@@ -36,7 +36,7 @@ namespace Twitter.Connector
             foreach (string name in row.Map.Keys)
             {
                 int position = (int)row.Map.Get(name);
-                object value = position < row.Values.G() ? row.Values.h(position) : null;
+                object value = position < row.Values.Count() ? row.Values.Get(position) : null;
                 if (value != null)
                     attributes.Add(new ItemAttribute(prefix + name, Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture)));
             }

@@ -57,11 +57,11 @@ namespace Twitter.Connector
 			text = text + " " + FormatLabel("Name") + GetOperationName() + "\n";
 			text = text + " " + FormatLabel("Description") + Description + "\n";
 			text = text + " " + FormatLabel("Methods") + Methods + "\n";
-			if(Attributes.G() == 0)
+			if(Attributes.Count() == 0)
 			{
-				for(int i = 0; i < Inputs.G(); i++)
+				for(int i = 0; i < Inputs.Count(); i++)
 				{
-					OperationArgument argument = (OperationArgument)Inputs.V(i);
+					OperationArgument argument = (OperationArgument)Inputs.Get(i);
 					if(argument.j)
 					{
 						hasRequired = true;
@@ -85,26 +85,26 @@ namespace Twitter.Connector
 					text += "\n---------------------------\n\n";
 					text += optional;
 				}
-				for(int i = 0; i < Outputs.G(); i++)
+				for(int i = 0; i < Outputs.Count(); i++)
 				{
 					if(i == 0)
 					{
 						text += "\n Output Attributes ";
 						text += "\n-------------------\n\n";
 					}
-					text += FormatArgument((OperationArgument)Outputs.V(i));
+					text += FormatArgument((OperationArgument)Outputs.Get(i));
 				}
 			}
 			else
 			{
-				for(int i = 0; i < Attributes.G(); i++)
+				for(int i = 0; i < Attributes.Count(); i++)
 				{
 					if(i == 0)
 					{
 						text += "\n Data Attributes ";
 						text += "\n-------------------\n\n";
 					}
-					text += FormatArgument((OperationArgument)Attributes.V(i));
+					text += FormatArgument((OperationArgument)Attributes.Get(i));
 				}
 			}
 			return text;
@@ -114,7 +114,7 @@ namespace Twitter.Connector
 		{
 			ItemList names = new ItemList();
 			ItemList values = new ItemList();
-			int columns = Outputs.G();
+			int columns = Outputs.Count();
 			if(columns == 0)
 			{
 				columns = 10;
@@ -123,18 +123,18 @@ namespace Twitter.Connector
 			string postString = "";
 			bool first = true;
 			ItemList keys = input.M("*");
-			for(int i = 0; i < keys.G(); i++)
+			for(int i = 0; i < keys.Count(); i++)
 			{
-				string key = (string)keys.V(i);
+				string key = (string)keys.Get(i);
 				if(key.StartsWith("@"))
 				{
 					continue;
 				}
 				ItemList keyValues = input.yQ(key, true);
-				for(int j = 0; j < keyValues.G(); j++)
+				for(int j = 0; j < keyValues.Count(); j++)
 				{
 					names.Add(key);
-					values.Add((string)keyValues.V(j));
+					values.Add((string)keyValues.Get(j));
 					if(!first)
 					{
 						postString += "&amp;";
@@ -144,9 +144,9 @@ namespace Twitter.Connector
 					first = false;
 				}
 			}
-			for(int i = 0; i < Inputs.G(); i++)
+			for(int i = 0; i < Inputs.Count(); i++)
 			{
-				OperationArgument argument = (OperationArgument)Inputs.V(i);
+				OperationArgument argument = (OperationArgument)Inputs.Get(i);
 				KnownAttribute attribute = Helpers.hV(argument.f);
 				if(attribute == null || attribute.bls || attribute.t)
 				{
@@ -170,7 +170,7 @@ namespace Twitter.Connector
 				postString = postString + encodedName + "=[&quot;" + encodedName + "&quot;,&quot;" + encodedName + "&quot;]";
 				first = false;
 			}
-			int resultRow = names.G() + 4;
+			int resultRow = names.Count() + 4;
 			TextBuilder sheet = new TextBuilder();
 			sheet.Append("\n<?xml version='1.0'?>");
 			sheet.Append("\n<?mso-application progid='Excel.Sheet'?>");
@@ -206,7 +206,7 @@ namespace Twitter.Connector
 			sheet.Append("\n   <NamedRange ss:Name='MelmeTro_Result_Range' ss:RefersTo='=" + GetOperationName() + "!R" + resultRow + "C1:R" + resultRow + "C" + columns + "'/>");
 			sheet.Append("\n  </Names>");
 			sheet.Append("\n  <Table ss:ExpandedColumnCount='40' ss:ExpandedRowCount='80' x:FullColumns='1' x:FullRows='1' ss:DefaultRowHeight='15'>");
-			for(int i = 0; i < names.G(); i++)
+			for(int i = 0; i < names.Count(); i++)
 			{
 				if(i == 0)
 				{
@@ -219,7 +219,7 @@ namespace Twitter.Connector
 					}
 					sheet.Append("\n   </Row>");
 				}
-				sheet.Append(BuildExcelRow((string)names.V(i), (string)values.V(i)));
+				sheet.Append(BuildExcelRow((string)names.Get(i), (string)values.Get(i)));
 			}
 			sheet.Append("\n  </Table>");
 			sheet.Append("\n  <QueryTable xmlns='urn:schemas-microsoft-com:office:excel'>");
@@ -238,9 +238,9 @@ namespace Twitter.Connector
 			sheet.Append("\n    </HTMLTables>");
 			sheet.Append("\n    <VersionLastEdit>3</VersionLastEdit>");
 			sheet.Append("\n    <VersionLastRefresh>3</VersionLastRefresh>");
-			for(int i = 0; i < names.G(); i++)
+			for(int i = 0; i < names.Count(); i++)
 			{
-				string name = (string)names.V(i);
+				string name = (string)names.Get(i);
 				sheet.Append("\n    <Parameter>");
 				sheet.Append("\n     <Name>" + Helpers.o(name) + (i + 1) + "</Name>");
 				sheet.Append("\n     <SQLType>Character</SQLType>");
@@ -272,9 +272,9 @@ namespace Twitter.Connector
 			html.Append("  <p>").Append(Description).Append("</p>\n");
 			TextBuilder required = new TextBuilder();
 			TextBuilder optional = new TextBuilder();
-			for(int i = 0; i < Inputs.G(); i++)
+			for(int i = 0; i < Inputs.Count(); i++)
 			{
-				OperationArgument argument = (OperationArgument)Inputs.V(i);
+				OperationArgument argument = (OperationArgument)Inputs.Get(i);
 				KnownAttribute attribute = Helpers.hV(argument.f);
 				if(attribute == null || attribute.bls || attribute.t)
 				{
@@ -443,12 +443,12 @@ namespace Twitter.Connector
 					context.InvokeCallback(output);
 				}
 				ItemList dataNames = new ItemList();
-				if(Attributes.G() != 0)
+				if(Attributes.Count() != 0)
 				{
-					for(int i = 0; i < Attributes.G(); i++)
+					for(int i = 0; i < Attributes.Count(); i++)
 					{
 						output.Le("*");
-						OperationArgument argument = (OperationArgument)Attributes.V(i);
+						OperationArgument argument = (OperationArgument)Attributes.Get(i);
 						if(!Helpers.aj(argument.f, NameFilter))
 						{
 							continue;
@@ -471,7 +471,7 @@ namespace Twitter.Connector
 						output.eb("info:scale", argument.S);
 						output.eb("info:references", argument.y);
 						output.eb("info:relationships", argument.p);
-						if(argument.B != null && argument.B.G() > 0)
+						if(argument.B != null && argument.B.Count() > 0)
 						{
 							output.eI("info:value", argument.B);
 						}
@@ -488,10 +488,10 @@ namespace Twitter.Connector
 				}
 				if(Format == ModeFull || Format == ModeNoInputs)
 				{
-					for(int i = 0; i < Inputs.G(); i++)
+					for(int i = 0; i < Inputs.Count(); i++)
 					{
 						output.Le("*");
-						OperationArgument argument = (OperationArgument)Inputs.V(i);
+						OperationArgument argument = (OperationArgument)Inputs.Get(i);
 						if(!Helpers.aj(argument.f, NameFilter) || dataNames.Contains(argument.f))
 						{
 							continue;
@@ -506,7 +506,7 @@ namespace Twitter.Connector
 						output.eb("info:style", argument.V);
 						output.eb("info:other", argument.q);
 						output.eb("info:alias", argument.K);
-						if(argument.B != null && argument.B.G() > 0)
+						if(argument.B != null && argument.B.Count() > 0)
 						{
 							output.eI("info:value", argument.B);
 						}
@@ -521,15 +521,15 @@ namespace Twitter.Connector
 						context.InvokeCallback(output);
 					}
 				}
-				if(Attributes.G() == 0)
+				if(Attributes.Count() == 0)
 				{
 					if(Format == ModeFull || Format == ModeNoNamespaces)
 					{
-						for(int i = 0; i < NamespacePrefixes.G(); i++)
+						for(int i = 0; i < NamespacePrefixes.Count(); i++)
 						{
 							output.Le("*");
-							string prefix = (string)NamespacePrefixes.V(i);
-							string uri = (string)NamespaceUris.V(i);
+							string prefix = (string)NamespacePrefixes.Get(i);
+							string uri = (string)NamespaceUris.Get(i);
 							output.eb("info:prefix", prefix);
 							output.eb("info:namespace", uri);
 							output.eb("info:type", "namespace");
@@ -538,10 +538,10 @@ namespace Twitter.Connector
 					}
 					if(Format == ModeFull || Format == ModeNoOutputs)
 					{
-						for(int i = 0; i < Outputs.G(); i++)
+						for(int i = 0; i < Outputs.Count(); i++)
 						{
 							output.Le("*");
-							OperationArgument argument = (OperationArgument)Outputs.V(i);
+							OperationArgument argument = (OperationArgument)Outputs.Get(i);
 							if(!Helpers.aj(argument.f, NameFilter))
 							{
 								continue;
@@ -554,9 +554,9 @@ namespace Twitter.Connector
 								prefix = StringHelper2.Substring(localName, 0, colon);
 								localName = StringHelper2.Substring(localName, colon + 1);
 							}
-							else if(NamespacePrefixes.G() > 0)
+							else if(NamespacePrefixes.Count() > 0)
 							{
-								prefix = (string)NamespacePrefixes.V(0);
+								prefix = (string)NamespacePrefixes.Get(0);
 							}
 							output.eb("info:type", "output");
 							output.eb("info:name", ((prefix.Length == 0) ? "" : (prefix + ":")) + localName);
@@ -569,15 +569,15 @@ namespace Twitter.Connector
 							if(!Helpers.X(prefix))
 							{
 								int index = 0;
-								for(; index < NamespacePrefixes.G(); index++)
+								for(; index < NamespacePrefixes.Count(); index++)
 								{
-									if(prefix.Equals((string)NamespacePrefixes.V(index)))
+									if(prefix.Equals((string)NamespacePrefixes.Get(index)))
 									{
-										output.eb("info:ns", (string)NamespaceUris.V(index));
+										output.eb("info:ns", (string)NamespaceUris.Get(index));
 										break;
 									}
 								}
-								if(index == NamespacePrefixes.G())
+								if(index == NamespacePrefixes.Count())
 								{
 									output.eb("info:ns", "http://www.connector.example/ns/v2/anonymous/");
 								}
@@ -619,9 +619,9 @@ namespace Twitter.Connector
 			xml = xml + "\n\t\t\t scrolling=\"" + scrolling + "\">";
 			xml = xml + "\n\t\t\t<Icon>" + icon + "</Icon>";
 			xml += "\n\t\t</ModulePrefs>";
-			for(int i = 0; i < Inputs.G(); i++)
+			for(int i = 0; i < Inputs.Count(); i++)
 			{
-				OperationArgument argument = (OperationArgument)Inputs.V(i);
+				OperationArgument argument = (OperationArgument)Inputs.Get(i);
 				string dataType = "string";
 				string required = "false";
 				string enumValues = "";
@@ -629,11 +629,11 @@ namespace Twitter.Connector
 				{
 					required = "true";
 				}
-				if(argument.B != null && argument.B.G() > 0)
+				if(argument.B != null && argument.B.Count() > 0)
 				{
-					for(int j = 0; j < argument.B.G(); j++)
+					for(int j = 0; j < argument.B.Count(); j++)
 					{
-						enumValues = enumValues + "\n\t\t\t<EnumValue value=\"" + argument.B.V(j) + "\"/>";
+						enumValues = enumValues + "\n\t\t\t<EnumValue value=\"" + argument.B.Get(j) + "\"/>";
 					}
 					dataType = "enum";
 				}
@@ -668,9 +668,9 @@ namespace Twitter.Connector
 			ItemDefinition definition = parser.cda;
 			if(element.Equals("info"))
 			{
-				for(int i = 0; i < definition.W.G(); i++)
+				for(int i = 0; i < definition.W.Count(); i++)
 				{
-					AttributeNode node = (AttributeNode)definition.W.V(i);
+					AttributeNode node = (AttributeNode)definition.W.Get(i);
 					string key = node.V().ToLower();
 					string value = node.C();
 					if(key.StartsWith("desc"))
@@ -738,9 +738,9 @@ namespace Twitter.Connector
 			else if(element.Equals("input"))
 			{
 				OperationArgument argument = new OperationArgument();
-				for(int i = 0; i < definition.W.G(); i++)
+				for(int i = 0; i < definition.W.Count(); i++)
 				{
-					AttributeNode node = (AttributeNode)definition.W.V(i);
+					AttributeNode node = (AttributeNode)definition.W.Get(i);
 					string key = node.V().ToLower();
 					string value = node.C();
 					string space = node.B().ToLower();
@@ -771,10 +771,10 @@ namespace Twitter.Connector
 					else if(key.StartsWith("value"))
 					{
 						argument.B = Helpers.ap(value, ",");
-						for(int j = 0; j < argument.B.G(); j++)
+						for(int j = 0; j < argument.B.Count(); j++)
 						{
-							string allowed = (string)argument.B.V(j);
-							argument.B.E(allowed.Trim(), j);
+							string allowed = (string)argument.B.Get(j);
+							argument.B.Set(allowed.Trim(), j);
 						}
 					}
 					else if(key.StartsWith("style"))
@@ -819,15 +819,15 @@ namespace Twitter.Connector
 						argument.U = value.ToLower().Equals("true") ? 1 : 0;
 					}
 				}
-				Inputs.X(argument);
+				Inputs.Add(argument);
 			}
 			else if(element.Equals("attr"))
 			{
 				OperationArgument argument = new OperationArgument();
 				bool nullableSet = false;
-				for(int i = 0; i < definition.W.G(); i++)
+				for(int i = 0; i < definition.W.Count(); i++)
 				{
-					AttributeNode node = (AttributeNode)definition.W.V(i);
+					AttributeNode node = (AttributeNode)definition.W.Get(i);
 					string key = node.V().ToLower();
 					string space = node.B().ToLower();
 					string value = node.C();
@@ -862,10 +862,10 @@ namespace Twitter.Connector
 					else if(key.StartsWith("value"))
 					{
 						argument.B = Helpers.ap(value, ",");
-						for(int j = 0; j < argument.B.G(); j++)
+						for(int j = 0; j < argument.B.Count(); j++)
 						{
-							string allowed = (string)argument.B.V(j);
-							argument.B.E(allowed.Trim(), j);
+							string allowed = (string)argument.B.Get(j);
+							argument.B.Set(allowed.Trim(), j);
 						}
 					}
 					else if(key.StartsWith("key"))
@@ -926,14 +926,14 @@ namespace Twitter.Connector
 						argument.p = value;
 					}
 				}
-				Attributes.X(argument);
+				Attributes.Add(argument);
 			}
 			else if(element.Equals("ns"))
 			{
 				KeyValue ns = new KeyValue();
-				for(int i = 0; i < definition.W.G(); i++)
+				for(int i = 0; i < definition.W.Count(); i++)
 				{
-					AttributeNode node = (AttributeNode)definition.W.V(i);
+					AttributeNode node = (AttributeNode)definition.W.Get(i);
 					string key = node.V().ToLower();
 					string value = node.C();
 					if(key.StartsWith("pref"))
@@ -948,16 +948,16 @@ namespace Twitter.Connector
 				ns.M(ns.j, ns.f);
 				if(ns.j != null)
 				{
-					NamespacePrefixes.X(ns.j);
-					NamespaceUris.X(ns.f);
+					NamespacePrefixes.Add(ns.j);
+					NamespaceUris.Add(ns.f);
 				}
 			}
 			else if(element.Equals("output"))
 			{
 				OperationArgument argument = new OperationArgument();
-				for(int i = 0; i < definition.W.G(); i++)
+				for(int i = 0; i < definition.W.Count(); i++)
 				{
-					AttributeNode node = (AttributeNode)definition.W.V(i);
+					AttributeNode node = (AttributeNode)definition.W.Get(i);
 					string key = node.V().ToLower();
 					string space = node.B().ToLower();
 					string value = node.C();
@@ -998,7 +998,7 @@ namespace Twitter.Connector
 						argument.K = value;
 					}
 				}
-				Outputs.X(argument);
+				Outputs.Add(argument);
 			}
 		}
 
@@ -1041,16 +1041,16 @@ namespace Twitter.Connector
 		private string FormatArgument(OperationArgument argument)
 		{
 			string text = " " + FormatLabel(argument.f) + argument.L + "\n";
-			if(argument.B != null && argument.B.G() > 0)
+			if(argument.B != null && argument.B.Count() > 0)
 			{
 				text = text + " " + FormatLabel("") + " Allowed Values : ";
-				for(int i = 0; i < argument.B.G(); i++)
+				for(int i = 0; i < argument.B.Count(); i++)
 				{
 					if(i != 0)
 					{
 						text += ", ";
 					}
-					text += (string)argument.B.V(i);
+					text += (string)argument.B.Get(i);
 				}
 				text += "\n";
 			}
@@ -1107,9 +1107,9 @@ namespace Twitter.Connector
 			}
 			Item info = new Item("info_item");
 			ItemList keyNames = new ItemList();
-			for(int i = 0; i < Attributes.G(); i++)
+			for(int i = 0; i < Attributes.Count(); i++)
 			{
-				OperationArgument argument = (OperationArgument)Attributes.V(i);
+				OperationArgument argument = (OperationArgument)Attributes.Get(i);
 				KnownAttribute attribute = Helpers.hV(argument.f.Replace(" ", ""));
 				if(attribute == null)
 				{
@@ -1149,23 +1149,23 @@ namespace Twitter.Connector
 					}
 					if(value != null)
 					{
-						if(argument.B != null && argument.B.G() > 0)
+						if(argument.B != null && argument.B.Count() > 0)
 						{
 							string allowed = "";
 							int index = 0;
-							for(; index < argument.B.G(); index++)
+							for(; index < argument.B.Count(); index++)
 							{
 								if(index != 0)
 								{
 									allowed += ", ";
 								}
-								allowed += (string)argument.B.V(index);
-								if(value.Equals((string)argument.B.V(index)))
+								allowed += (string)argument.B.Get(index);
+								if(value.Equals((string)argument.B.Get(index)))
 								{
 									break;
 								}
 							}
-							if(index == argument.B.G())
+							if(index == argument.B.Count())
 							{
 								throw new ConnectorException(serviceName, "The data table " + GetOperationName() + " expects one of the following as a value for the attribute '" + argument.f + "'. The eligible values are: " + allowed);
 							}
@@ -1185,26 +1185,26 @@ namespace Twitter.Connector
 					ItemList list = input.yQ(attribute.w, true);
 					if(list != null)
 					{
-						for(int j = 0; j < list.G(); j++)
+						for(int j = 0; j < list.Count(); j++)
 						{
-							string value = (string)list.h(j);
-							if(argument.B != null && argument.B.G() > 0)
+							string value = (string)list.Get(j);
+							if(argument.B != null && argument.B.Count() > 0)
 							{
 								string allowed = "";
 								int index = 0;
-								for(; index < argument.B.G(); index++)
+								for(; index < argument.B.Count(); index++)
 								{
 									if(index != 0)
 									{
 										allowed += ", ";
 									}
-									allowed += (string)argument.B.V(index);
-									if(value.Equals((string)argument.B.V(index)))
+									allowed += (string)argument.B.Get(index);
+									if(value.Equals((string)argument.B.Get(index)))
 									{
 										break;
 									}
 								}
-								if(index == argument.B.G())
+								if(index == argument.B.Count())
 								{
 									throw new ConnectorException(serviceName, "The operation " + GetOperationName() + " expects one of the following as a value for the attribute '" + argument.f + "'. The eligible values are: " + allowed);
 								}
@@ -1225,9 +1225,9 @@ namespace Twitter.Connector
 					throw new ConnectorException(serviceName, "Info could not be processed. An invalid attribute name '" + argument.f + "' was used.");
 				}
 			}
-			if(keyNames.G() == 1 && info.h((string)keyNames.V(0)) == null && pathInfo.yO("_defaultVALUE", false) != null)
+			if(keyNames.Count() == 1 && info.h((string)keyNames.Get(0)) == null && pathInfo.yO("_defaultVALUE", false) != null)
 			{
-				meta.eI("odatapath:" + keyNames.V(0), pathInfo.yO("_defaultVALUE", false));
+				meta.eI("odatapath:" + keyNames.Get(0), pathInfo.yO("_defaultVALUE", false));
 			}
 			ProcessInputs(context, info, input, null);
 			if(context.IsScope(8))
@@ -1275,9 +1275,9 @@ namespace Twitter.Connector
 
 		private void ProcessInputs(ExecutionContext context, Item target, Item input, string resolverSource)
 		{
-			for(int i = 0; i < Inputs.G(); i++)
+			for(int i = 0; i < Inputs.Count(); i++)
 			{
-				OperationArgument argument = (OperationArgument)Inputs.V(i);
+				OperationArgument argument = (OperationArgument)Inputs.Get(i);
 				string attributeName = argument.f.Replace(" ", "");
 				KnownAttribute attribute = Helpers.hV(attributeName);
 				if(attribute == null)
@@ -1293,23 +1293,23 @@ namespace Twitter.Connector
 					{
 						found = true;
 						value = input.h(attribute.w);
-						if(argument.B != null && argument.B.G() > 0)
+						if(argument.B != null && argument.B.Count() > 0)
 						{
 							string allowed = "";
 							int index = 0;
-							for(; index < argument.B.G(); index++)
+							for(; index < argument.B.Count(); index++)
 							{
 								if(index != 0)
 								{
 									allowed += ", ";
 								}
-								allowed += (string)argument.B.V(index);
-								if(value.Equals((string)argument.B.V(index)))
+								allowed += (string)argument.B.Get(index);
+								if(value.Equals((string)argument.B.Get(index)))
 								{
 									break;
 								}
 							}
-							if(index == argument.B.G())
+							if(index == argument.B.Count())
 							{
 								throw ExceptionFactory.Y(serviceName, "The operation {0} expects one of the following as a value for the attribute {1}'. The eligible values are: {2}.", new object[] { GetOperationName(), argument.f, allowed });
 							}
@@ -1357,32 +1357,32 @@ namespace Twitter.Connector
 				else if(attribute.bls)
 				{
 					ItemList list = input.yQ(attribute.w, true);
-					if(argument.j && (list == null || list.G() == 0))
+					if(argument.j && (list == null || list.Count() == 0))
 					{
 						throw ExceptionFactory.Y(serviceName, "The attribute {0} is required by {1}.", new object[] { argument.f, GetOperationName() });
 					}
 					if(list != null)
 					{
-						for(int j = 0; j < list.G(); j++)
+						for(int j = 0; j < list.Count(); j++)
 						{
-							string value = (string)list.h(j);
-							if(argument.B != null && argument.B.G() > 0)
+							string value = (string)list.Get(j);
+							if(argument.B != null && argument.B.Count() > 0)
 							{
 								string allowed = "";
 								int index = 0;
-								for(; index < argument.B.G(); index++)
+								for(; index < argument.B.Count(); index++)
 								{
 									if(index != 0)
 									{
 										allowed += ", ";
 									}
-									allowed += (string)argument.B.V(index);
-									if(value.Equals((string)argument.B.V(index)))
+									allowed += (string)argument.B.Get(index);
+									if(value.Equals((string)argument.B.Get(index)))
 									{
 										break;
 									}
 								}
-								if(index == argument.B.G())
+								if(index == argument.B.Count())
 								{
 									throw ExceptionFactory.Y(serviceName, "The operation {0} expects one of the following as a value for the attribute {1}. The eligible values are: {2}.", new object[] { GetOperationName(), argument.f, allowed });
 								}
@@ -1401,32 +1401,32 @@ namespace Twitter.Connector
 				else
 				{
 					ItemList matches = input.yZ(argument.f, true);
-					if(argument.j && matches.G() == 0)
+					if(argument.j && matches.Count() == 0)
 					{
 						throw ExceptionFactory.Y(serviceName, "At least one attribute matching {0} is required to call the operation {1}.", new object[] { argument.f, GetOperationName() });
 					}
-					for(int j = 0; j < matches.G(); j++)
+					for(int j = 0; j < matches.Count(); j++)
 					{
-						string name = (string)matches.V(j);
+						string name = (string)matches.Get(j);
 						ItemList list = input.yQ(name, true);
 						if(list != null)
 						{
-							for(int k = 0; k < list.G(); k++)
+							for(int k = 0; k < list.Count(); k++)
 							{
-								string value = (string)list.h(k);
-								if(argument.B != null && argument.B.G() > 0)
+								string value = (string)list.Get(k);
+								if(argument.B != null && argument.B.Count() > 0)
 								{
 									string allowed = "";
 									int index = 0;
-									for(; index < argument.B.G(); index++)
+									for(; index < argument.B.Count(); index++)
 									{
-										allowed = allowed + (string)argument.B.V(index) + "\n";
-										if(value.Equals((string)argument.B.V(index)))
+										allowed = allowed + (string)argument.B.Get(index) + "\n";
+										if(value.Equals((string)argument.B.Get(index)))
 										{
 											break;
 										}
 									}
-									if(index == argument.B.G())
+									if(index == argument.B.Count())
 									{
 										throw ExceptionFactory.Y(serviceName, "The operation {0} expects one of the following as a value for the attribute {1}. The eligible values are: {2}.", new object[] { GetOperationName(), argument.f, allowed });
 									}
@@ -1482,10 +1482,10 @@ namespace Twitter.Connector
 			{
 				meta.eb("rss:treatas", TreatAs);
 			}
-			for(int i = NamespacePrefixes.G() - 1; i >= 0 && i < NamespacePrefixes.G(); i--)
+			for(int i = NamespacePrefixes.Count() - 1; i >= 0 && i < NamespacePrefixes.Count(); i--)
 			{
-				string prefix = (string)NamespacePrefixes.V(i);
-				string uri = (string)NamespaceUris.V(i);
+				string prefix = (string)NamespacePrefixes.Get(i);
+				string uri = (string)NamespaceUris.Get(i);
 				output.et(prefix, uri);
 				if(i == 0)
 				{
@@ -1502,14 +1502,14 @@ namespace Twitter.Connector
 			target.eI("info:operation@title", Title);
 			target.eI("info:operation@description", Description);
 			target.eI("info:operation@methods", Methods);
-			if(Attributes.G() == 0)
+			if(Attributes.Count() == 0)
 			{
 				ItemList prefixes = new ItemList();
 				ItemList uris = new ItemList();
-				for(int i = 0; i < NamespacePrefixes.G(); i++)
+				for(int i = 0; i < NamespacePrefixes.Count(); i++)
 				{
-					string prefix = (string)NamespacePrefixes.V(i);
-					string uri = (string)NamespaceUris.V(i);
+					string prefix = (string)NamespacePrefixes.Get(i);
+					string uri = (string)NamespaceUris.Get(i);
 					prefixes.Add(prefix);
 					uris.Add(uri);
 				}
@@ -1527,9 +1527,9 @@ namespace Twitter.Connector
 				ItemList keys = new ItemList();
 				ItemList required = new ItemList();
 				ItemList nullDefaults = new ItemList();
-				for(int i = 0; i < Inputs.G(); i++)
+				for(int i = 0; i < Inputs.Count(); i++)
 				{
-					OperationArgument argument = (OperationArgument)Inputs.V(i);
+					OperationArgument argument = (OperationArgument)Inputs.Get(i);
 					names.Add(argument.f);
 					descriptions.Add(argument.L);
 					if(argument.J == null)
@@ -1568,9 +1568,9 @@ namespace Twitter.Connector
 				ItemList outputDescriptions = new ItemList();
 				ItemList outputOthers = new ItemList();
 				ItemList outputAliases = new ItemList();
-				for(int i = 0; i < Outputs.G(); i++)
+				for(int i = 0; i < Outputs.Count(); i++)
 				{
-					OperationArgument argument = (OperationArgument)Outputs.V(i);
+					OperationArgument argument = (OperationArgument)Outputs.Get(i);
 					outputNames.Add(argument.f);
 					outputDescriptions.Add(argument.L);
 					outputTypes.Add(argument.A);
@@ -1593,9 +1593,9 @@ namespace Twitter.Connector
 				ItemList aliases = new ItemList();
 				ItemList keys = new ItemList();
 				ItemList readOnly = new ItemList();
-				for(int i = 0; i < Attributes.G(); i++)
+				for(int i = 0; i < Attributes.Count(); i++)
 				{
-					OperationArgument argument = (OperationArgument)Attributes.V(i);
+					OperationArgument argument = (OperationArgument)Attributes.Get(i);
 					names.Add(argument.f);
 					descriptions.Add(argument.L);
 					styles.Add(argument.V);
@@ -1623,17 +1623,17 @@ namespace Twitter.Connector
 			xml = xml + "title=\"" + Title + "\"";
 			xml = xml + " methods=\"" + Methods + "\"";
 			xml = xml + " description=\"" + GetDescription() + "\">\n";
-			if(Attributes.G() == 0)
+			if(Attributes.Count() == 0)
 			{
-				for(int i = 0; i < NamespacePrefixes.G(); i++)
+				for(int i = 0; i < NamespacePrefixes.Count(); i++)
 				{
-					string prefix = (string)NamespacePrefixes.V(i);
-					string uri = (string)NamespaceUris.V(i);
+					string prefix = (string)NamespacePrefixes.Get(i);
+					string uri = (string)NamespaceUris.Get(i);
 					xml = xml + "<ns prefix=\"" + prefix + "\" name=\"" + uri + "\"/>\n";
 				}
-				for(int i = 0; i < Inputs.G(); i++)
+				for(int i = 0; i < Inputs.Count(); i++)
 				{
-					OperationArgument argument = (OperationArgument)Inputs.V(i);
+					OperationArgument argument = (OperationArgument)Inputs.Get(i);
 					xml = xml + "<input name=\"" + argument.f + "\" ";
 					xml = xml + "description=\"" + Helpers.o(argument.L) + "\" ";
 					if(!Helpers.X(argument.J))
@@ -1668,25 +1668,25 @@ namespace Twitter.Connector
 					{
 						xml += "key=\"true\" ";
 					}
-					if(argument.B != null && argument.B.G() > 0)
+					if(argument.B != null && argument.B.Count() > 0)
 					{
 						xml += "values=\"";
-						for(int j = 0; j < argument.B.G(); j++)
+						for(int j = 0; j < argument.B.Count(); j++)
 						{
 							if(j != 0)
 							{
 								xml += ",";
 							}
-							xml += (string)argument.B.V(j);
+							xml += (string)argument.B.Get(j);
 						}
 						xml += "\" ";
 					}
 					xml = xml + "required=\"" + argument.j + "\" ";
 					xml += "/>\n";
 				}
-				for(int i = 0; i < Outputs.G(); i++)
+				for(int i = 0; i < Outputs.Count(); i++)
 				{
-					OperationArgument argument = (OperationArgument)Outputs.V(i);
+					OperationArgument argument = (OperationArgument)Outputs.Get(i);
 					xml = xml + "<output name=\"" + argument.f + "\" ";
 					if(!Helpers.X(argument.A))
 					{
@@ -1705,9 +1705,9 @@ namespace Twitter.Connector
 			}
 			else
 			{
-				for(int i = 0; i < Attributes.G(); i++)
+				for(int i = 0; i < Attributes.Count(); i++)
 				{
-					OperationArgument argument = (OperationArgument)Attributes.V(i);
+					OperationArgument argument = (OperationArgument)Attributes.Get(i);
 					xml = xml + "<attr name=\"" + Helpers.o(argument.f) + "\" ";
 					xml = xml + "description=\"" + Helpers.o(argument.L) + "\" ";
 					if(!Helpers.X(argument.V))
@@ -1738,16 +1738,16 @@ namespace Twitter.Connector
 					{
 						xml += "key=\"true\" ";
 					}
-					if(argument.B != null && argument.B.G() > 0)
+					if(argument.B != null && argument.B.Count() > 0)
 					{
 						xml += "values=\"";
-						for(int j = 0; j < argument.B.G(); j++)
+						for(int j = 0; j < argument.B.Count(); j++)
 						{
 							if(j != 0)
 							{
 								xml += ",";
 							}
-							xml += Helpers.o((string)argument.B.V(j));
+							xml += Helpers.o((string)argument.B.Get(j));
 						}
 						xml += "\" ";
 					}
@@ -1774,28 +1774,28 @@ namespace Twitter.Connector
 			}
 			json += "],";
 			json += "\"attrs\": [";
-			for(int i = 0; i < Attributes.G(); i++)
+			for(int i = 0; i < Attributes.Count(); i++)
 			{
 				if(i > 0)
 				{
 					json += ",";
 				}
-				OperationArgument argument = (OperationArgument)Attributes.V(i);
+				OperationArgument argument = (OperationArgument)Attributes.Get(i);
 				json = json + "{\"name\":\"" + JsonEscaper.X(argument.f) + "\"";
 				json = json + ",\"description\":\"" + JsonEscaper.X(argument.L) + "\"";
 				json = json + ",\"alias\":\"" + JsonEscaper.X(argument.K) + "\"";
 				json = json + ",\"key\":" + (argument.ble ? "true" : "false");
 				json = json + ",\"type\":\"" + JsonEscaper.X(argument.A) + "\"";
-				if(argument.B != null && argument.B.G() > 0)
+				if(argument.B != null && argument.B.Count() > 0)
 				{
 					json += ",\"values\": [";
-					for(int j = 0; j < argument.B.G(); j++)
+					for(int j = 0; j < argument.B.Count(); j++)
 					{
 						if(j != 0)
 						{
 							json += ",";
 						}
-						json = json + "\"" + JsonEscaper.X((string)argument.B.V(j)) + "\"";
+						json = json + "\"" + JsonEscaper.X((string)argument.B.Get(j)) + "\"";
 					}
 					json += "]";
 				}
@@ -1803,13 +1803,13 @@ namespace Twitter.Connector
 			}
 			json += "],";
 			json += "\"inputs\": [";
-			for(int i = 0; i < Inputs.G(); i++)
+			for(int i = 0; i < Inputs.Count(); i++)
 			{
 				if(i > 0)
 				{
 					json += ",";
 				}
-				OperationArgument argument = (OperationArgument)Inputs.V(i);
+				OperationArgument argument = (OperationArgument)Inputs.Get(i);
 				json = json + "{\"name\":\"" + JsonEscaper.X(argument.f) + "\"";
 				json = json + ",\"description\":\"" + JsonEscaper.X(argument.L) + "\"";
 				json = json + ",\"default\":\"" + JsonEscaper.X(argument.J) + "\"";
@@ -1818,16 +1818,16 @@ namespace Twitter.Connector
 				json = json + ",\"key\":" + (argument.ble ? "true" : "false");
 				json = json + ",\"required\":\"" + (argument.j ? "true" : "false") + "\"";
 				json = json + ",\"type\":\"" + JsonEscaper.X(argument.A) + "\"";
-				if(argument.B != null && argument.B.G() > 0)
+				if(argument.B != null && argument.B.Count() > 0)
 				{
 					json += ",\"values\": [";
-					for(int j = 0; j < argument.B.G(); j++)
+					for(int j = 0; j < argument.B.Count(); j++)
 					{
 						if(j != 0)
 						{
 							json += ",";
 						}
-						json = json + "\"" + JsonEscaper.X((string)argument.B.V(j)) + "\"";
+						json = json + "\"" + JsonEscaper.X((string)argument.B.Get(j)) + "\"";
 					}
 					json += "]";
 				}
@@ -1835,13 +1835,13 @@ namespace Twitter.Connector
 			}
 			json += "],";
 			json += "\"outputs\": [";
-			for(int i = 0; i < Outputs.G(); i++)
+			for(int i = 0; i < Outputs.Count(); i++)
 			{
 				if(i > 0)
 				{
 					json += ",";
 				}
-				OperationArgument argument = (OperationArgument)Outputs.V(i);
+				OperationArgument argument = (OperationArgument)Outputs.Get(i);
 				json = json + "{\"name\":\"" + JsonEscaper.X(argument.f) + "\"";
 				json = json + ",\"description\":\"" + JsonEscaper.X(argument.L) + "\"";
 				json = json + ",\"alias\":\"" + JsonEscaper.X(argument.K) + "\"";
@@ -1909,15 +1909,15 @@ namespace Twitter.Connector
 				xml = xml + "validate=\"" + ((Validate == 1) ? "true" : "false") + "\" ";
 			}
 			xml += ">\n";
-			for(int i = 0; i < NamespacePrefixes.G(); i++)
+			for(int i = 0; i < NamespacePrefixes.Count(); i++)
 			{
-				string prefix = (string)NamespacePrefixes.V(i);
-				string uri = (string)NamespaceUris.V(i);
+				string prefix = (string)NamespacePrefixes.Get(i);
+				string uri = (string)NamespaceUris.Get(i);
 				xml = xml + "<ns pref=\"" + prefix + "\" name=\"" + uri + "\"/>\n";
 			}
-			for(int i = 0; i < Inputs.G(); i++)
+			for(int i = 0; i < Inputs.Count(); i++)
 			{
-				OperationArgument argument = (OperationArgument)Inputs.V(i);
+				OperationArgument argument = (OperationArgument)Inputs.Get(i);
 				xml = xml + "<input name=\"" + argument.f + "\" ";
 				xml = xml + "description=\"" + Helpers.o(argument.L) + "\" ";
 				if(argument.J != null)
@@ -1960,25 +1960,25 @@ namespace Twitter.Connector
 				{
 					xml = xml + "validate=\"" + ((argument.U == 1) ? "true" : "false") + "\" ";
 				}
-				if(argument.B != null && argument.B.G() > 0)
+				if(argument.B != null && argument.B.Count() > 0)
 				{
 					xml += "values=\"";
-					for(int j = 0; j < argument.B.G(); j++)
+					for(int j = 0; j < argument.B.Count(); j++)
 					{
 						if(j != 0)
 						{
 							xml += ",";
 						}
-						xml += (string)argument.B.V(j);
+						xml += (string)argument.B.Get(j);
 					}
 					xml += "\" ";
 				}
 				xml = xml + "required=\"" + (argument.j ? "True" : "False") + "\" ";
 				xml += "/>\n";
 			}
-			for(int i = 0; i < Attributes.G(); i++)
+			for(int i = 0; i < Attributes.Count(); i++)
 			{
-				OperationArgument argument = (OperationArgument)Attributes.V(i);
+				OperationArgument argument = (OperationArgument)Attributes.Get(i);
 				xml = xml + "<attr name=\"" + Helpers.o(argument.f) + "\" ";
 				xml = xml + "description=\"" + Helpers.o(argument.L) + "\" ";
 				if(!Helpers.X(argument.V))
@@ -2029,25 +2029,25 @@ namespace Twitter.Connector
 				{
 					xml += "readonly=\"true\" ";
 				}
-				if(argument.B != null && argument.B.G() > 0)
+				if(argument.B != null && argument.B.Count() > 0)
 				{
 					xml += "values=\"";
-					for(int j = 0; j < argument.B.G(); j++)
+					for(int j = 0; j < argument.B.Count(); j++)
 					{
 						if(j != 0)
 						{
 							xml += ",";
 						}
-						xml += Helpers.o((string)argument.B.V(j));
+						xml += Helpers.o((string)argument.B.Get(j));
 					}
 					xml += "\" ";
 				}
 				xml = xml + "required=\"" + (argument.j ? "True" : "False") + "\" ";
 				xml += "/>\n";
 			}
-			for(int i = 0; i < Outputs.G(); i++)
+			for(int i = 0; i < Outputs.Count(); i++)
 			{
-				OperationArgument argument = (OperationArgument)Outputs.V(i);
+				OperationArgument argument = (OperationArgument)Outputs.Get(i);
 				xml = xml + "<output name=\"" + argument.f + "\" ";
 				if(!Helpers.X(argument.A))
 				{

@@ -37,8 +37,8 @@ namespace Twitter.Connector {
       // The command calls CollectResponse, so responses is filled when this returns. Only the
       // first response is read.
       context.IR(new TwitterAuthCommand(), request, this);
-      if (responses.G() > 0) {
-        Item response = (Item) responses.h(0);
+      if (responses.Count() > 0) {
+        Item response = (Item) responses.Get(0);
         if (response.i("access_token") > 0) {
           AccessToken = response.h("access_token");
           if (!StringHelper.IsNullOrEmpty(AccessToken)) {

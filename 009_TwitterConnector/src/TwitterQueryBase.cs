@@ -184,12 +184,12 @@ namespace Twitter.Connector {
       var resultsLeft = true;
       // Example: limit 10, 6 rows already returned and 4 rows now gives 0, so no further page
       // token is offered.
-      if (this.RowLimit > 0 && (this.RowLimit - chunks) - this.Rows.G() <= 0) {
+      if (this.RowLimit > 0 && (this.RowLimit - chunks) - this.Rows.Count() <= 0) {
         resultsLeft = false;
       }
-      for (int rowIndex = 0; rowIndex < Rows.G(); rowIndex++) {
+      for (int rowIndex = 0; rowIndex < Rows.Count(); rowIndex++) {
 
-        ExecutionContext2 record = (ExecutionContext2) Rows.h(rowIndex);
+        ExecutionContext2 record = (ExecutionContext2) Rows.Get(rowIndex);
         string[] sourceKeys = this.SourceRecord.WZ();
         for (int keyIndex = 0; keyIndex < sourceKeys.Length; keyIndex++) {
           this.Context.yL(sourceKeys[keyIndex], this.SourceRecord.LL(sourceKeys[keyIndex]));

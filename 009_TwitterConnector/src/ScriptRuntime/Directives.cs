@@ -131,9 +131,9 @@ namespace Twitter.Connector
     {
         public static void G(ItemList attributes)
         {
-            for (int n = 0; n < attributes.G(); n++)
+            for (int n = 0; n < attributes.Count(); n++)
             {
-                AttributeNode attribute = attributes.h(n) as AttributeNode;
+                AttributeNode attribute = attributes.Get(n) as AttributeNode;
                 if (attribute == null || Helpers.X(attribute.V()))
                     throw new ConnectorException("mirorel:attribute", "A keyword attribute has no name.");
             }
@@ -152,9 +152,9 @@ namespace Twitter.Connector
         {
             StringBuilder text = new StringBuilder();
             text.Append('<').Append(wrapper.Name);
-            for (int n = 0; n < wrapper.Attributes.G(); n++)
+            for (int n = 0; n < wrapper.Attributes.Count(); n++)
             {
-                AttributeNode attribute = (AttributeNode)wrapper.Attributes.h(n);
+                AttributeNode attribute = (AttributeNode)wrapper.Attributes.Get(n);
                 text.Append(' ');
                 if (attribute.B().Length > 0)
                     text.Append(attribute.B()).Append(':');
@@ -283,9 +283,9 @@ namespace Twitter.Connector
         public ExecutionWriter S(ItemDefinition definition)
         {
             text.Append("<").Append(definition.Name ?? "");
-            for (int n = 0; n < definition.W.G(); n++)
+            for (int n = 0; n < definition.W.Count(); n++)
             {
-                AttributeNode attribute = (AttributeNode)definition.W.h(n);
+                AttributeNode attribute = (AttributeNode)definition.W.Get(n);
                 text.Append(" ").Append(attribute.V()).Append("=\"").Append(attribute.C()).Append("\"");
             }
             text.Append(">");

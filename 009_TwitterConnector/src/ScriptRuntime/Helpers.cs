@@ -303,12 +303,12 @@ namespace Twitter.Connector
             StringBuilder field = new StringBuilder();
             field.Append("    <div data-role=\"fieldcontain\">\n");
             field.Append("      <label for=\"").Append(id).Append("\">").Append(Helpers.o(name)).Append("</label>\n");
-            if (values != null && values.G() > 0)
+            if (values != null && values.Count() > 0)
             {
                 field.Append("      <select name=\"").Append(Helpers.o(name)).Append("\" id=\"").Append(id).Append("\">\n");
-                for (int n = 0; n < values.G(); n++)
+                for (int n = 0; n < values.Count(); n++)
                 {
-                    string value = Convert.ToString(values.h(n));
+                    string value = Convert.ToString(values.Get(n));
                     field.Append("        <option value=\"").Append(Helpers.o(value)).Append('"')
                         .Append(value == defaultValue ? " selected=\"selected\"" : "").Append('>')
                         .Append(Helpers.o(value)).Append("</option>\n");

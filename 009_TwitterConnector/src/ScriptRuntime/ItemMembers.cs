@@ -41,8 +41,8 @@ namespace Twitter.Connector
             Remove(name);
             if (values == null)
                 return;
-            for (int n = 0; n < values.G(); n++)
-                attributes.Add(new ItemAttribute(name, Convert.ToString(values.h(n))));
+            for (int n = 0; n < values.Count(); n++)
+                attributes.Add(new ItemAttribute(name, Convert.ToString(values.Get(n))));
         }
 
         /// <summary>Declares a namespace prefix (xmlns:prefix).</summary>
@@ -70,7 +70,7 @@ namespace Twitter.Connector
             foreach (ItemAttribute a in attributes)
                 if (string.Equals(a.Name, name, StringComparison.OrdinalIgnoreCase))
                     values.Add(a.Value);
-            return values.G() == 0 ? null : values;
+            return values.Count() == 0 ? null : values;
         }
 
         /// <summary>The number of values under name.</summary>
@@ -134,24 +134,13 @@ namespace Twitter.Connector
 
     internal partial class ItemList
     {
-        /// <summary>The item at index (the same as h).</summary>
-        public object V(int index)
-        {
-            return items[index];
-        }
-
         /// <summary>Sets the item at index.</summary>
-        public void E(object item, int index)
+        public void Set(object item, int index)
         {
             items[index] = item;
         }
 
-        public void X(object item)
-        {
-            items.Add(item);
-        }
-
-        public Cursor Y()
+        public Cursor GetCursor()
         {
             return new Cursor(items.ToArray());
         }
