@@ -597,8 +597,8 @@ namespace RssDataProvider {
             ErrorResult match = null;
             // The first configured response whose path exists and whose value equals, or with
             // "CONTAINS" contains, the expected text wins; later entries are not checked.
-            for (int i = 0; i < Responses.E(); i++) {
-                ErrorResult response = Responses.M(i);
+            for (int i = 0; i < Responses.Size(); i++) {
+                ErrorResult response = Responses.Get(i);
                 if (this.jsonNavigator.v(response.D())) {
                     this.jsonNavigator.N(response.D());
                     string value = JsonText.Trim(this.jsonNavigator.p(), true);
@@ -617,8 +617,8 @@ namespace RssDataProvider {
             }
             // Every primary name found is prefixed to the message, so with several matches the
             // last one found ends up first and also becomes errorCode.
-            for (int i = 0; i < PrimaryNames.E(); i++) {
-                string path = PrimaryNames.M(i);
+            for (int i = 0; i < PrimaryNames.Size(); i++) {
+                string path = PrimaryNames.Get(i);
                 if (this.jsonNavigator.v(path)) {
                     this.jsonNavigator.N(path);
                     // A node type of 5 is treated as having no value, so it adds nothing to the
@@ -635,8 +635,8 @@ namespace RssDataProvider {
                     }
                 }
             }
-            for (int i = 0; i < SecondaryNames.E(); i++) {
-                string path = SecondaryNames.M(i);
+            for (int i = 0; i < SecondaryNames.Size(); i++) {
+                string path = SecondaryNames.Get(i);
                 if (this.jsonNavigator.v(path)) {
                     this.jsonNavigator.N(path);
                     string value = JsonText.Trim(this.jsonNavigator.p(), true);
@@ -713,8 +713,8 @@ namespace RssDataProvider {
 
         private ErrorResult EvaluateXml() {
             ErrorResult match = null;
-            for (int i = 0; i < Responses.E(); i++) {
-                ErrorResult response = Responses.M(i);
+            for (int i = 0; i < Responses.Size(); i++) {
+                ErrorResult response = Responses.Get(i);
                 if (this.xmlReader.HasFeature(response.D())) {
                     this.xmlReader.SetCurrentBaseUri(response.D());
                     string value = JsonText.Trim(this.xmlReader.GetValueText(), true);
@@ -732,8 +732,8 @@ namespace RssDataProvider {
                 }
             }
 
-            for (int i = 0; i < PrimaryNames.E(); i++) {
-                string path = PrimaryNames.M(i);
+            for (int i = 0; i < PrimaryNames.Size(); i++) {
+                string path = PrimaryNames.Get(i);
                 string element = path;
                 string attribute = null;
                 // A path like "error@code" reads attribute "code" of element "error"; a trailing
@@ -763,8 +763,8 @@ namespace RssDataProvider {
                     }
                 }
             }
-            for (int i = 0; i < SecondaryNames.E(); i++) {
-                string path = SecondaryNames.M(i);
+            for (int i = 0; i < SecondaryNames.Size(); i++) {
+                string path = SecondaryNames.Get(i);
                 if (this.xmlReader.HasFeature(path)) {
                     string element = path;
                     string attribute = null;

@@ -2475,7 +2475,7 @@ internal sealed class FtpSession : FtpClientBase {
 			WaitForEvent();
     }
     else {
-	      if (maxDirEntries == -1 || (maxDirEntries > 0 && entryList.k() < maxDirEntries)) {
+	      if (maxDirEntries == -1 || (maxDirEntries > 0 && entryList.Size() < maxDirEntries)) {
 					DirEntry dirEntry = new DirEntry(entry, fileName, isDirectory, fileSize, fileTime);
 					entryList.h(dirEntry);
 				}

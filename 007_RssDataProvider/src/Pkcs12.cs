@@ -159,13 +159,13 @@ namespace RssDataProvider
         public override void EncodeTo(Asn1Writer a)
         {
             Asn1Writer writer = new Asn1Writer();
-            for (int i = 0; i < this.R.k(); i++)
+            for (int i = 0; i < this.R.Size(); i++)
             {
-                if (!(this.R.f(i) is ContentInfo))
+                if (!(this.R.Get(i) is ContentInfo))
                 {
                     throw new XmlWriterException(222, "Type validation error in ContentInfos.");
                 }
-                ((ContentInfo)this.R.f(i)).EncodeTo(writer);
+                ((ContentInfo)this.R.Get(i)).EncodeTo(writer);
             }
             writer.G(this.n);
             a.j(writer.vE());
@@ -187,13 +187,13 @@ namespace RssDataProvider
         public override void EncodeTo(Asn1Writer a)
         {
             Asn1Writer writer = new Asn1Writer();
-            for (int i = 0; i < this.R.k(); i++)
+            for (int i = 0; i < this.R.Size(); i++)
             {
-                if (!(this.R.f(i) is SafeContents))
+                if (!(this.R.Get(i) is SafeContents))
                 {
                     throw new XmlWriterException(222, "Type validation error in SafeContents.");
                 }
-                ((SafeContents)this.R.f(i)).EncodeTo(writer);
+                ((SafeContents)this.R.Get(i)).EncodeTo(writer);
             }
             writer.G(this.n);
             a.j(writer.vE());
@@ -349,13 +349,13 @@ namespace RssDataProvider
         public override void EncodeTo(Asn1Writer a)
         {
             Asn1Writer writer = new Asn1Writer();
-            for (int i = 0; i < this.R.k(); i++)
+            for (int i = 0; i < this.R.Size(); i++)
             {
-                if (!(this.R.f(i) is AttributePair))
+                if (!(this.R.Get(i) is AttributePair))
                 {
                     throw new XmlWriterException(222, "Type validation error in PKCS12AttrSet.");
                 }
-                ((AttributePair)this.R.f(i)).EncodeTo(writer);
+                ((AttributePair)this.R.Get(i)).EncodeTo(writer);
             }
             writer.G(this.n);
             a.j(writer.vE());

@@ -452,13 +452,13 @@ internal class LruCache<TKey, TValue>
 				// pair is not atomic.
 				throw new FtpException("LRUCache", "Invalid key.");
 			}
-			TValue value = values.M(index);
-			this.keys.G(index);
-			values.G(index);
+			TValue value = values.Get(index);
+			this.keys.RemoveAt(index);
+			values.RemoveAt(index);
 			// On a hit the entry is moved to the front, so the list stays ordered from most to
 			// least recently used.
-			this.keys.s(key, 0);
-			values.s(value, 0);
+			this.keys.InsertAt(key, 0);
+			values.InsertAt(value, 0);
 			return value;
 		}
 	}
@@ -469,16 +469,16 @@ internal class LruCache<TKey, TValue>
 			int index = this.keys.IndexOf(key);
 			if (index >= 0)
 			{
-				this.keys.G(index);
-				values.G(index);
+				this.keys.RemoveAt(index);
+				values.RemoveAt(index);
 			}
-			else if (this.keys.E() == capacity)
+			else if (this.keys.Size() == capacity)
 			{
-				this.keys.G(this.keys.E() - 1);
-				values.G(values.E() - 1);
+				this.keys.RemoveAt(this.keys.Size() - 1);
+				values.RemoveAt(values.Size() - 1);
 			}
-			this.keys.s(key, 0);
-			values.s(value, 0);
+			this.keys.InsertAt(key, 0);
+			values.InsertAt(value, 0);
 		}
 	}
 }

@@ -196,7 +196,7 @@ namespace RssDataProvider {
         /// into the expression list here, so the caller can clear it afterwards.
         /// </summary>
         private void AddInCriteria(ItemList<FilterPart> parts, ItemList<EvdeFen.Sql.SqlExpression> batch, EvdeFen.Sql.SqlExpression column, bool isFinal, bool? resultFlag) {
-            EvdeFen.Sql.SqlExpressionList list = new EvdeFen.Sql.SqlExpressionList(batch.u(typeof(EvdeFen.Sql.SqlExpression)));
+            EvdeFen.Sql.SqlExpressionList list = new EvdeFen.Sql.SqlExpressionList(batch.ToArray(typeof(EvdeFen.Sql.SqlExpression)));
             EvdeFen.Sql.SqlCriteria criteria =
                   new EvdeFen.Sql.SqlCriteria(
                   column,
@@ -219,7 +219,7 @@ namespace RssDataProvider {
                     ItemList<EvdeFen.Sql.SqlExpression> batch = new ItemList<EvdeFen.Sql.SqlExpression>();
                     foreach (EvdeFen.Sql.SqlExpression value in values) {
                         batch.Add(value);
-                        if (batch.k() == info.T()) {
+                        if (batch.Size() == info.T()) {
                             this.AddInCriteria(parts, batch, column, isFinal, resultFlag);
                             // The batch is cleared only after AddInCriteria has copied it into its
                             // own expression list.
@@ -228,7 +228,7 @@ namespace RssDataProvider {
                     }
                     // Emits the last, shorter batch. It is skipped when the count divides evenly,
                     // so no empty IN list is produced.
-                    if (batch.k() > 0) {
+                    if (batch.Size() > 0) {
                         this.AddInCriteria(parts, batch, column, isFinal, resultFlag);
                     }
                 } else {

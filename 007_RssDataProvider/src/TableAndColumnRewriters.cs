@@ -137,19 +137,19 @@ namespace RssDataProvider
     private ColumnRule[] FindMatchingRules(int context, SqlColumn column)
     {
       ItemList<ColumnRule> matches = new ItemList<ColumnRule>();
-      int count = this.rules.k();
+      int count = this.rules.Size();
       // When the column's table cannot be resolved, rules see null for catalog, schema and table
       // and get only the column name.
       SqlTable resolvedTable = this._statement.GetResolvedTable((column.GetTable() == null) ? null : column.GetTable().GetName());
       for (int i = 0; i < count; i++)
       {
-        ColumnRule rule = this.rules.Od(i);
+        ColumnRule rule = this.rules.Get(i);
         if ((resolvedTable == null && rule.Matches(context, null, null, null, column.GetColumnName())) || (resolvedTable != null && rule.Matches(context, resolvedTable.GetCatalog(), resolvedTable.GetSchema(), resolvedTable.GetName(), column.GetColumnName())))
         {
           matches.Add(rule);
         }
       }
-      return matches.u(typeof(ColumnRule));
+      return matches.ToArray(typeof(ColumnRule));
     }
     private int GetColumnContext(SqlColumn column)
     {

@@ -31,7 +31,7 @@ namespace RssDataProvider
                     if (NavigateTo(b, e))
                     {
                         // When the path ends in an @attribute, that step is the last parsed node.
-                        g = e.M(e.E() - 1);
+                        g = e.Get(e.Size() - 1);
                         if (g.Kind == 1)
                         {
                             k = b.UZ(g.Name);
@@ -141,7 +141,7 @@ namespace RssDataProvider
                         }
                         r = ParsePath(k, r);
                     }
-                    if (r == null || r.E() <= 0)
+                    if (r == null || r.Size() <= 0)
                     {
                         am = g;
                     }
@@ -156,12 +156,12 @@ namespace RssDataProvider
                                 if (m)
                                 {
                                     b.US(y = "/[1]/");
-                                    v = r.E() > 1 ? r.k(1) : null;
+                                    v = r.Size() > 1 ? r.Get(1) : null;
                                     // The parsed path starts with an empty root node and then the
                                     // first real step. A plain "[1]" step is taken as given; any
                                     // other step must pass MatchesNode against the root, or the
                                     // result is empty.
-                                    if (v != null && (v.Kind != 0 || !"[1]".Equals(v.Name) || (v.Predicates != null && v.Predicates.E() > 0)) && !MatchesNode(b, y, v))
+                                    if (v != null && (v.Kind != 0 || !"[1]".Equals(v.Name) || (v.Predicates != null && v.Predicates.Size() > 0)) && !MatchesNode(b, y, v))
                                     {
                                         return g;
                                     }
@@ -172,7 +172,7 @@ namespace RssDataProvider
                                     // Counts the leading steps that the current position and the
                                     // requested path share, so that the search starts from the
                                     // deepest common ancestor and not from the root.
-                                    while (x < n.E() && x < r.E() && n.k(x).Equals(r.k(x)))
+                                    while (x < n.Size() && x < r.Size() && n.Get(x).Equals(r.Get(x)))
                                     {
                                         x++;
                                     }
@@ -182,12 +182,12 @@ namespace RssDataProvider
                                     {
                                         return g;
                                     }
-                                    if (x < n.E())
+                                    if (x < n.Size())
                                     {
                                         z = new StringBuilder();
                                         for (aa = 0; aa < x; aa++)
                                         {
-                                            z.Append(n.k(aa).Name).Append("/");
+                                            z.Append(n.Get(aa).Name).Append("/");
                                         }
                                         b.US(y = z.ToString());
                                     }
@@ -212,20 +212,20 @@ namespace RssDataProvider
                                 // Breadth-first expansion. Each pass swaps the previous level's
                                 // matches into ad and collects the next level into g. The loop
                                 // stops early once a level yields no matches.
-                                while (x < r.E() && g.E() > 0)
+                                while (x < r.Size() && g.Size() > 0)
                                 {
                                     ad.Clear();
                                     ad = g;
                                     g = new StringList<string>();
-                                    ae = r.k(x);
+                                    ae = r.Get(x);
                                     // True only for a bare positional step such as "[3]" with no
                                     // predicates, where the text between the brackets passes AS;
                                     // such a step is taken directly instead of scanning the
                                     // children.
-                                    af = ae.Kind == 0 && ae.Name != null && (ae.Predicates == null || ae.Predicates.E() <= 0) && (ae.Name.Contains("[") && ae.Name.EndsWith("]")) && StringUtil2.IsNumber(StringUtil.Substring(ae.Name, ae.Name.IndexOf('[') + 1, ae.Name.Length - 1));
-                                    for (aa = 0; aa < ad.E(); aa++)
+                                    af = ae.Kind == 0 && ae.Name != null && (ae.Predicates == null || ae.Predicates.Size() <= 0) && (ae.Name.Contains("[") && ae.Name.EndsWith("]")) && StringUtil2.IsNumber(StringUtil.Substring(ae.Name, ae.Name.IndexOf('[') + 1, ae.Name.Length - 1));
+                                    for (aa = 0; aa < ad.Size(); aa++)
                                     {
-                                        ag = ad.k(aa);
+                                        ag = ad.Get(aa);
                                         b.US(ag);
                                         if (af)
                                         {
@@ -260,7 +260,7 @@ namespace RssDataProvider
                                 // Stopping before every step was consumed means some level matched
                                 // nothing, so the partial list is cleared and the result is empty
                                 // rather than a set of ancestors.
-                                if (x < r.E())
+                                if (x < r.Size())
                                 {
                                     g.Clear();
                                 }
@@ -347,21 +347,21 @@ namespace RssDataProvider
             {
                 throw new CacheException("XPathHelper", "XPath handler must be set");
             }
-            if (d == null || d.E() == 0)
+            if (d == null || d.Size() == 0)
             {
                 m = false;
             }
             else
             {
                 e = new StringBuilder();
-                for (g = 0; g < d.E(); g++)
+                for (g = 0; g < d.Size(); g++)
                 {
-                    k = d.M(g);
+                    k = d.Get(g);
                     // An attribute is allowed only as the last step. It is left out of the built
                     // string, and the caller reads it after navigation.
                     if (k.Kind == 1)
                     {
-                        if (g == d.E() - 1)
+                        if (g == d.Size() - 1)
                         {
                             break;
                         }
@@ -371,7 +371,7 @@ namespace RssDataProvider
                         }
                     }
                     l = k.Name;
-                    if (k.Predicates != null && k.Predicates.E() > 0)
+                    if (k.Predicates != null && k.Predicates.Size() > 0)
                     {
                         l = FindPredicateMatch(b, e.ToString(), k);
                         if (StringUtil2.IsNullOrEmpty(l))
@@ -411,7 +411,7 @@ namespace RssDataProvider
             {
                 throw new CacheException("XPathHelper", "Node must be element type");
             }
-            if (e.Predicates == null || e.Predicates.E() <= 0)
+            if (e.Predicates == null || e.Predicates.Size() <= 0)
             {
                 m = e.Name;
             }
@@ -475,7 +475,7 @@ namespace RssDataProvider
             }
             else if (e.Kind == 0 && e.Name.Equals(b.UR()))
             {
-                if (e.Predicates == null || e.Predicates.E() <= 0)
+                if (e.Predicates == null || e.Predicates.Size() <= 0)
                 {
                     g = true;
                 }
@@ -503,9 +503,9 @@ namespace RssDataProvider
         private static bool MatchesPredicates(XmlReaderHandle b, string d, StringList<string> e)
         {
             int g = 0;
-            while (g < e.E())
+            while (g < e.Size())
             {
-                string[] k = SplitPredicate(e.M(g));
+                string[] k = SplitPredicate(e.Get(g));
                 string l = k[0];
                 string m = k[1];
                 if (l.Equals(m))
@@ -527,7 +527,7 @@ namespace RssDataProvider
                 g++;
             }
             b.US(d);
-            if (g >= e.E())
+            if (g >= e.Size())
             {
                 return true;
             }
@@ -741,7 +741,7 @@ namespace RssDataProvider
         /// </summary>
         private static void AppendNode(StringList<XPathNode> b, XPathNode d)
         {
-            XPathNode e = b.E() > 0 ? b.k(b.E() - 1) : null;
+            XPathNode e = b.Size() > 0 ? b.Get(b.Size() - 1) : null;
             if (e != null && e.Kind == 1)
             {
                 throw new CacheException("XPathHelper", "@Attribute should at end of xpath.");
@@ -758,11 +758,11 @@ namespace RssDataProvider
             {
                 // ".." may not remove the empty-named root node, and there must be a step to
                 // remove.
-                if (b.E() < 1 || (b.E() == 1 && e.Kind == 0 && "".Equals(e.Name)))
+                if (b.Size() < 1 || (b.Size() == 1 && e.Kind == 0 && "".Equals(e.Name)))
                 {
                     throw new CacheException("XPathHelper", "Invalid XPath.");
                 }
-                b.o(b.E() - 1);
+                b.RemoveAt(b.Size() - 1);
             }
             else
             {
@@ -799,15 +799,15 @@ namespace RssDataProvider
                 {
                     e = false;
                 }
-                else if (!((b.Predicates == null) == (this.Predicates == null) && (b.Predicates == null || b.Predicates.E() == this.Predicates.E())))
+                else if (!((b.Predicates == null) == (this.Predicates == null) && (b.Predicates == null || b.Predicates.Size() == this.Predicates.Size())))
                 {
                     e = false;
                 }
-                else if (b.Predicates != null && b.Predicates.E() > 0)
+                else if (b.Predicates != null && b.Predicates.Size() > 0)
                 {
-                    for (d = 0; d < b.Predicates.E(); d++)
+                    for (d = 0; d < b.Predicates.Size(); d++)
                     {
-                        if (!b.Predicates.k(d).Equals(this.Predicates.k(d)))
+                        if (!b.Predicates.Get(d).Equals(this.Predicates.Get(d)))
                         {
                             return false;
                         }

@@ -142,15 +142,15 @@ namespace RssDataProvider
 
 			if (keywords.ContainsKey("resultcodexpath"))
 			{
-				if (!keywords.h("resultcodexpath").M(0).ToLower().Equals(p.vI("resultsuccesscode").ToLower()))
+				if (!keywords.h("resultcodexpath").Get(0).ToLower().Equals(p.vI("resultsuccesscode").ToLower()))
 				{
 					//There was an error on query return
-					throw new CacheException("XMLGetOps", keywords.h(nPX.iw("\u3eb5\u1e86\u93de\udb99\ude52\u099f")).M(0));
+					throw new CacheException("XMLGetOps", keywords.h(nPX.iw("\u3eb5\u1e86\u93de\udb99\ude52\u099f")).Get(0));
 				}
 			}
 			else if (keywords.ContainsKey("errormsgxpath"))
 			{
-				throw new CacheException("XMLGetOps", keywords.h(nPX.iw("\u3eb5\u1e86\u93de\udb99\ude52\u099f")).M(0));
+				throw new CacheException("XMLGetOps", keywords.h(nPX.iw("\u3eb5\u1e86\u93de\udb99\ude52\u099f")).Get(0));
 			}
 
 			this.schemaReset(p);
@@ -162,7 +162,7 @@ namespace RssDataProvider
 
 		public void PushRows(global::ItemList<ConfigReader> rows)
 		{
-			RowEnumerator<ConfigReader> rowIt = rows.u();
+			RowEnumerator<ConfigReader> rowIt = rows.GetRowEnumerator();
 
 			try
 			{

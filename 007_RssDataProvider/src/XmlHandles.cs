@@ -266,11 +266,11 @@ namespace RssDataProvider
 			tempBool = !(tVal);
 			if (!tempBool)
 			{
-				for (int i = 0; i < names.E(); i++)
+				for (int i = 0; i < names.Size(); i++)
 				{
-					string name = names.M(i);
-					string value = i < values.E() ? values.M(i) : null;
-					string ns = i < namespaces.E() ? namespaces.M(i) : null;
+					string name = names.Get(i);
+					string value = i < values.Size() ? values.Get(i) : null;
+					string ns = i < namespaces.Size() ? namespaces.Get(i) : null;
 
 					tempBool = (opType == 1);
 					if (tempBool)
@@ -303,7 +303,7 @@ namespace RssDataProvider
 					}
 				}
 
-				tempBool = opType == 2 && names.E() <= 0;
+				tempBool = opType == 2 && names.Size() <= 0;
 				if (tempBool)
 				{
 					writer.EndElement();
@@ -311,9 +311,9 @@ namespace RssDataProvider
 			}
 			else
 			{
-				for (int i = 0; i < values.E(); i++)
+				for (int i = 0; i < values.Size(); i++)
 				{
-					string value = values.M(i);
+					string value = values.Get(i);
 
 					tempBool = opType == (4);
 					if (tempBool)

@@ -27,9 +27,9 @@ string handle=source.vI("handle");
 if(!StringUtil2.IsNullOrEmpty(handle))
 {
 StringList<string> paths=XPathHelper.SelectNodes(XmlHandles.GetReader(source,handle),xpath,recurse);
-for(var i=0;i<paths.E();i++)
+for(var i=0;i<paths.Size();i++)
 {
-source.AC("xpath",paths.M(i));
+source.AC("xpath",paths.Get(i));
 source.vt();
 }
 }
@@ -64,10 +64,10 @@ StringList<string> paths=XPathHelper.SelectNodes(reader,xpath,recurse);
 source.AU("_xml",reader);
 try
 {
-for(int i=0;i<paths.E();i++)
+for(int i=0;i<paths.Size();i++)
 {
-reader.SetCurrentBaseUri(paths.M(i));
-source.AC("xpath",paths.M(i));
+reader.SetCurrentBaseUri(paths.Get(i));
+source.AC("xpath",paths.Get(i));
 source.AC("xname",reader.GetCurrentName());
 source.vt();
 if(basePath!=null)
@@ -262,11 +262,11 @@ if(LastError!=null)
 throw LastError;
 if(Handler.G().ContainsKey("resultcodexpath"))
 {
-if(!Handler.G().h("resultcodexpath").M(0).ToLower().Equals(source.vI("resultsuccesscode").ToLower()))
-throw new CacheException("XMLGetOps",Handler.G().h("").M(0));
+if(!Handler.G().h("resultcodexpath").Get(0).ToLower().Equals(source.vI("resultsuccesscode").ToLower()))
+throw new CacheException("XMLGetOps",Handler.G().h("").Get(0));
 }
 else if(Handler.G().ContainsKey("errormsgxpath"))
-throw new CacheException("XMLGetOps",Handler.G().h("").M(0));
+throw new CacheException("XMLGetOps",Handler.G().h("").Get(0));
 }
 else
 this.ExecuteRequest(source);
@@ -436,10 +436,10 @@ StringList<string> paths=XPathHelper.SelectNodes(reader,source.vI("xpath"),recur
 source.AU("_xml",reader);
 try
 {
-for(int i=0;i<paths.E();i++)
+for(int i=0;i<paths.Size();i++)
 {
-reader.SetCurrentBaseUri(paths.M(i));
-source.AC("xpath",paths.M(i));
+reader.SetCurrentBaseUri(paths.Get(i));
+source.AC("xpath",paths.Get(i));
 source.AC("xname",reader.GetCurrentName());
 source.vt();
 if(basePath!=null)

@@ -84,14 +84,14 @@ namespace RssDataProvider
 			 reader.ReadSetting("StringProcessingOptions=1");
 			 reader.ReadSetting("DisableEvalEntityEvent=True");
 			 reader.ReadSetting("PreserveWhitespace=" + preserveWhitespace);
-			 if (inputPath.k() == 0)
+			 if (inputPath.Size() == 0)
 			 {
 				xpath.Add("/");
 				handledBefore = true;
 			 }
 			 else
 			 {
-				RowEnumerator<string> it = inputPath.u();
+				RowEnumerator<string> it = inputPath.GetRowEnumerator();
 				try
 				{
 					while (it.MoveNext())

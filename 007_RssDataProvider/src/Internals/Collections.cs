@@ -4,30 +4,21 @@ using System;
 using System.Collections;
 using System.Collections.Generic;
 
-/// <summary>A growable list; the obfuscated members are the names the part's files call.</summary>
+/// <summary>A growable list, with the members the part's files call.</summary>
 internal class ItemList<T> : List<T>
 {
     public ItemList() { }
     public ItemList(int capacity) : base(capacity) { }
     public ItemList(IEnumerable<T> items) : base(items) { }
-    public int E() => Count;
     public int Size() => Count;
-    public T M(int i) => this[i];
     public T Lookup(int i) => this[i];
-    public T k(int i) => this[i];
-    public T f(int i) => this[i];
-    public int k() => Count;
-    public T Od(int i) => this[i];
     public T Get(int i) => this[i];
     public void Set(int i, T item) => this[i] = item;
     /// <summary>The items as an array (of the element type given).</summary>
-    public T[] u(Type elementType) => ToArray();
     public T[] ToArray(Type elementType) => ToArray();
     public int GetCount() => Count;
-    public void o(int i) => RemoveAt(i);
-    public void G(int i) => RemoveAt(i);
-    public void s(T item, int i) => Insert(i, item);
-    public RowEnumerator<T> u() => new RowEnumerator<T>(this);
+    public void InsertAt(T item, int i) => Insert(i, item);
+    public RowEnumerator<T> GetRowEnumerator() => new RowEnumerator<T>(this);
     /// <summary>The items in their natural order (strings ordinally, rows by their ColumnName).</summary>
     public ItemList<T> Sorted()
     {
