@@ -190,7 +190,7 @@ namespace RssDataProvider
             catch (CacheException)
             {
             }
-            this.context.GetAdditionalParameters().Q(array2[0], array2[1]);
+            this.context.GetAdditionalParameters().Put(array2[0], array2[1]);
           }
         }
       }

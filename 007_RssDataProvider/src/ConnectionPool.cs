@@ -150,10 +150,10 @@ namespace RssDataProvider {
             // two pools for it.
             lock (this.poolLock) {
                 if (pools.ContainsKey(key)) {
-                    pool = pools.h(key);
+                    pool = pools.Get(key);
                 } else {
                     pool = new ConnectionPool(key, maxIdleTime, maxPoolSize);
-                    pools.b(key, pool);
+                    pools.Put(key, pool);
                 }
             }
 

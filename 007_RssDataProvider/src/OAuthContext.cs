@@ -792,7 +792,7 @@ namespace RssDataProvider
             {
                 if (!StringUtil2.IsNullOrEmpty(configuration.vI("state")))
                 {
-                    oAuthContext.GetParameters().Q("state", configuration.vI("state"));
+                    oAuthContext.GetParameters().Put("state", configuration.vI("state"));
                 }
             }
             oAuthContext.SetAuthorizeUrl(configuration.vI("authorize_url"));
@@ -866,7 +866,7 @@ namespace RssDataProvider
             {
                 if (!StringUtil2.IsNullOrEmpty(configuration.CC("state")))
                 {
-                    oAuthContext.GetParameters().Q("state", configuration.CC("state"));
+                    oAuthContext.GetParameters().Put("state", configuration.CC("state"));
                 }
             }
             oAuthContext.SetAuthorizeUrl(configuration.CC("authorize_url"));
@@ -959,30 +959,30 @@ namespace RssDataProvider
         {
             this.translations = new TypeMap<string, string>();
             {
-                this.translations.b("Timeout. Please try again.", "タイムアウトしました。再度試してください。");
-                this.translations.b("The verifier property must be set before calling this method.", "このメソッドを呼び出す前にVerifierプロパティを設定する必要があります。");
-                this.translations.b("Unknown signature method.", "不明な署名方法。");
-                this.translations.b("Cryptographic packages not available, unable to compute HMAC.", "暗号パッケージは利用不可能です。HMACを計算できません。。");
-                this.translations.b("oauth signature must be specified.", "oauth_signatureを指定する必要があります。");
-                this.translations.b("Unable to set the oauth signature.", "oauth_signatureを設定できません。");
-                this.translations.b("No access token URL specified.", "アクセストークンURLは指定されていません。");
-                this.translations.b("No client Id specified in ClientId property.", "ClientIdプロパティにクライアントIDは指定されていません。");
-                this.translations.b("No client secret specified in ClientSecret property.", "ClientSecretプロパティにクライアントコードは指定されていません。");
-                this.translations.b("Invalid authorization grant type.", "無効な承認許可タイプ。");
-                this.translations.b("RefreshToken is required to refresh the access token.", "アクセストークンを更新するにはRefreshTokenが必要です。");
-                this.translations.b("No request token URL specified.", "リクエストトークンURLは指定されていません。");
-                this.translations.b("No authorization URL specified.", "承認URLは指定されていません。");
-                this.translations.b("No token specified in Token property.", "Tokenプロパティにトークンは指定されていません。");
-                this.translations.b("Invalid URL.", "無効なURL。");
-                this.translations.b("Invalid CallbackURL '{0}'. Protocol scheme must be specified.", "無効なCallbackURL '{0}'。プロトコルスキームを指定する必要があります。");
-                this.translations.b("Unknown JWT signature algorithm.", "不明なJWT署名アルゴリズム。");
-                this.translations.b("The OAuth JWT Issuer, OAuth JWT Scope, OAuth JWT Audience properties must be specified.", "OAuth JWT Issuer、OAuth JWT Scope、OAuth JWT Audienceプロパティを指定する必要があります。");
-                this.translations.b("The OAuth JWT Store Path, OAuth JWT Store Password, OAuth JWT Scope properties must be specified.", "OAuth JWT Store Path、OAuth JWT Store Password、OAuth JWT Scopeプロパティを指定する必要があります。");
+                this.translations.Put("Timeout. Please try again.", "タイムアウトしました。再度試してください。");
+                this.translations.Put("The verifier property must be set before calling this method.", "このメソッドを呼び出す前にVerifierプロパティを設定する必要があります。");
+                this.translations.Put("Unknown signature method.", "不明な署名方法。");
+                this.translations.Put("Cryptographic packages not available, unable to compute HMAC.", "暗号パッケージは利用不可能です。HMACを計算できません。。");
+                this.translations.Put("oauth signature must be specified.", "oauth_signatureを指定する必要があります。");
+                this.translations.Put("Unable to set the oauth signature.", "oauth_signatureを設定できません。");
+                this.translations.Put("No access token URL specified.", "アクセストークンURLは指定されていません。");
+                this.translations.Put("No client Id specified in ClientId property.", "ClientIdプロパティにクライアントIDは指定されていません。");
+                this.translations.Put("No client secret specified in ClientSecret property.", "ClientSecretプロパティにクライアントコードは指定されていません。");
+                this.translations.Put("Invalid authorization grant type.", "無効な承認許可タイプ。");
+                this.translations.Put("RefreshToken is required to refresh the access token.", "アクセストークンを更新するにはRefreshTokenが必要です。");
+                this.translations.Put("No request token URL specified.", "リクエストトークンURLは指定されていません。");
+                this.translations.Put("No authorization URL specified.", "承認URLは指定されていません。");
+                this.translations.Put("No token specified in Token property.", "Tokenプロパティにトークンは指定されていません。");
+                this.translations.Put("Invalid URL.", "無効なURL。");
+                this.translations.Put("Invalid CallbackURL '{0}'. Protocol scheme must be specified.", "無効なCallbackURL '{0}'。プロトコルスキームを指定する必要があります。");
+                this.translations.Put("Unknown JWT signature algorithm.", "不明なJWT署名アルゴリズム。");
+                this.translations.Put("The OAuth JWT Issuer, OAuth JWT Scope, OAuth JWT Audience properties must be specified.", "OAuth JWT Issuer、OAuth JWT Scope、OAuth JWT Audienceプロパティを指定する必要があります。");
+                this.translations.Put("The OAuth JWT Store Path, OAuth JWT Store Password, OAuth JWT Scope properties must be specified.", "OAuth JWT Store Path、OAuth JWT Store Password、OAuth JWT Scopeプロパティを指定する必要があります。");
 
-                this.translations.b("Invalid URL.", "無効なURL。");
-                this.translations.b("The RSA-SHA1 oauth signature must be specified.", "RSA-SHA1 oauth_signatureを指定する必要があります。");
-                this.translations.b("Unable to set the oauth signature.", "OAuth署名を設定できません。");
-                this.translations.b("No AuthorizationCode specified.", "No AuthorizationCode specified.");
+                this.translations.Put("Invalid URL.", "無効なURL。");
+                this.translations.Put("The RSA-SHA1 oauth signature must be specified.", "RSA-SHA1 oauth_signatureを指定する必要があります。");
+                this.translations.Put("Unable to set the oauth signature.", "OAuth署名を設定できません。");
+                this.translations.Put("No AuthorizationCode specified.", "No AuthorizationCode specified.");
             }
         }
 
@@ -992,7 +992,7 @@ namespace RssDataProvider
             bool cond1 = language.Equals(ExceptionFactory.arz);
             if (cond1)
             {
-                string sVal = this.translations.h(message);
+                string sVal = this.translations.Get(message);
                 cond1 = StringUtil2.IsNullOrEmpty(sVal);
                 if (!cond1)
                 {

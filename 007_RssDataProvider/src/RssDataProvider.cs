@@ -519,7 +519,7 @@ internal class FieldTypeCache
 	{
 		if (detectors.ContainsKey(column))
 		{
-			return detectors.h(column).GetTypeName();
+			return detectors.Get(column).GetTypeName();
 		}
 		return "unknown";
 	}
@@ -527,7 +527,7 @@ internal class FieldTypeCache
 	{
 		if (detectors.ContainsKey(column))
 		{
-			return detectors.h(column).GetSize();
+			return detectors.Get(column).GetSize();
 		}
 		return -1;
 	}
@@ -539,7 +539,7 @@ internal class FieldTypeCache
 	{
 		if (detectors.ContainsKey(column))
 		{
-			return detectors.h(column).Detect(value);
+			return detectors.Get(column).Detect(value);
 		}
 		FieldTypeDetector detector = new FieldTypeDetector(column, detectBoolean, detectCurrency, detectDate, detectDateTime, detectDouble, detectInteger, detectLong, trackLength);
 		detector.SetPercentAllowed(percentAllowed);
@@ -552,7 +552,7 @@ internal class FieldTypeCache
 			detector.SetFormats(formats);
 		}
 		string type = detector.Detect(value);
-		detectors.b(column, detector);
+		detectors.Put(column, detector);
 		this.columnNames.Add(column);
 		return type;
 	}
@@ -560,7 +560,7 @@ internal class FieldTypeCache
 	{
 		if (detectors.ContainsKey(column))
 		{
-			detectors.h(column).SetDeclaredType(declaredType);
+			detectors.Get(column).SetDeclaredType(declaredType);
 		}
 		else
 		{
@@ -568,7 +568,7 @@ internal class FieldTypeCache
 			// this cache's detection flags.
 			FieldTypeDetector detector = new FieldTypeDetector(column);
 			detector.SetDeclaredType(declaredType);
-			detectors.b(column, detector);
+			detectors.Put(column, detector);
 		}
 	}
 }

@@ -998,7 +998,7 @@ namespace RssDataProvider
                 j = i.CR();
                 if (!h.ContainsKey(j))
                 {
-                    h.Q(j, g.T(j));
+                    h.Put(j, g.Get(j));
                 }
             }
             e.SetParameters(h);
@@ -1040,15 +1040,15 @@ namespace RssDataProvider
                 // server parameter is sent as OAuthParam:name.
                 if (StringUtil.EqualsIgnoreCase(o, "expires_in"))
                 {
-                    a.AC("ExpiresIn", (string)e.GetParameters().T(o));
+                    a.AC("ExpiresIn", (string)e.GetParameters().Get(o));
                 }
                 else if (StringUtil.EqualsIgnoreCase(o, "refresh_token"))
                 {
-                    a.AC("OAuthRefreshToken", (string)e.GetParameters().T(o));
+                    a.AC("OAuthRefreshToken", (string)e.GetParameters().Get(o));
                 }
                 else
                 {
-                    a.AC("OAuthParam:" + o, (string)e.GetParameters().T(o));
+                    a.AC("OAuthParam:" + o, (string)e.GetParameters().Get(o));
                 }
             }
             a.vt();

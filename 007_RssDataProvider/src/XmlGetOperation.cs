@@ -93,19 +93,19 @@ namespace RssDataProvider
 			tempBool = StringUtil2.IsNullOrEmpty(p.vI("resultcodexpath"));
 			if (!tempBool)
 			{
-				query.Q(p.vI("resultcodexpath"), "resultcodexpath");
+				query.Put(p.vI("resultcodexpath"), "resultcodexpath");
 			}
 
 			tempBool = StringUtil2.IsNullOrEmpty(p.vI("resultsuccesscode"));
 			if (!tempBool)
 			{
-				query.Q(p.vI("resultsuccesscode"), "resultsuccesscode");
+				query.Put(p.vI("resultsuccesscode"), "resultsuccesscode");
 			}
 
 			tempBool = StringUtil2.IsNullOrEmpty(p.vI(nPX.iw("\u3eb5\u1e86\u93de\udb99\ude52\u099f")));
 			if (!tempBool)
 			{
-				query.Q(p.vI(nPX.iw("\u3eb5\u1e86\u93de\udb99\ude52\u099f")), "errormsgxpath");
+				query.Put(p.vI(nPX.iw("\u3eb5\u1e86\u93de\udb99\ude52\u099f")), "errormsgxpath");
 			}
 
 
@@ -142,15 +142,15 @@ namespace RssDataProvider
 
 			if (keywords.ContainsKey("resultcodexpath"))
 			{
-				if (!keywords.h("resultcodexpath").Get(0).ToLower().Equals(p.vI("resultsuccesscode").ToLower()))
+				if (!keywords.Get("resultcodexpath").Get(0).ToLower().Equals(p.vI("resultsuccesscode").ToLower()))
 				{
 					//There was an error on query return
-					throw new CacheException("XMLGetOps", keywords.h(nPX.iw("\u3eb5\u1e86\u93de\udb99\ude52\u099f")).Get(0));
+					throw new CacheException("XMLGetOps", keywords.Get(nPX.iw("\u3eb5\u1e86\u93de\udb99\ude52\u099f")).Get(0));
 				}
 			}
 			else if (keywords.ContainsKey("errormsgxpath"))
 			{
-				throw new CacheException("XMLGetOps", keywords.h(nPX.iw("\u3eb5\u1e86\u93de\udb99\ude52\u099f")).Get(0));
+				throw new CacheException("XMLGetOps", keywords.Get(nPX.iw("\u3eb5\u1e86\u93de\udb99\ude52\u099f")).Get(0));
 			}
 
 			this.schemaReset(p);
@@ -181,13 +181,13 @@ namespace RssDataProvider
 
 					if (ColumnNames == null)
 					{
-						ColumnNames = new string[record.CW().b()];
+						ColumnNames = new string[record.CW().Count];
 						DictionaryCursor names = StringUtil2.GetCursor(record.CW());
 
 						while (names.Cd())
 						{
 							string columnName = (string) names.CR();
-							int indexno = (int) record.CW().T(columnName);
+							int indexno = (int) record.CW().Get(columnName);
 
 							ColumnNames[indexno] = columnName;
 						}
@@ -200,7 +200,7 @@ namespace RssDataProvider
 						{
 							if (!DelimitedColumns.ContainsKey(ColumnNames[i]))
 							{
-								DelimitedColumns.b(ColumnNames[i], i);
+								DelimitedColumns.Put(ColumnNames[i], i);
 							}
 							TypeMapper.SetDeclaredType(ColumnNames[i], "string");
 						}

@@ -14,7 +14,7 @@ namespace RssDataProvider
 			lock (locker)
 			{
 				handle = makeHandle();
-				HandleMap.Q(handle, writer);
+				HandleMap.Put(handle, writer);
 			}
 
 			return handle;
@@ -29,7 +29,7 @@ namespace RssDataProvider
 			tempBool = handle != null && HandleMap.ContainsKey(handle);
 			if (tempBool)
 			{
-				object o = HandleMap.T(handle);
+				object o = HandleMap.Get(handle);
 
 				tempBool = o is XmlWriterHandle;
 				if (tempBool)
@@ -206,7 +206,7 @@ namespace RssDataProvider
 				tempBool = handle != null && HandleMap.ContainsKey(handle);
 				if (tempBool)
 				{
-					return HandleMap.T(handle);
+					return HandleMap.Get(handle);
 				}
 				else
 				{

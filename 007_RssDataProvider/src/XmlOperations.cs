@@ -212,25 +212,25 @@ ColumnMap elementMap=new ColumnMap();
 if(source.vS("elementmappath")!=source.vS("elementmapname"))
 throw new CacheException("XMLGetOps","You must specify an elementmappath for each elementmapname, and vice versa.");
 for(i=0;i<source.vU().CB("elementmappath");i++)
-elementMap.Q(source.Av("elementmappath",i),source.Av("elementmapname",i));
+elementMap.Put(source.Av("elementmappath",i),source.Av("elementmapname",i));
 ColumnMap arrayMap=new ColumnMap();
 if(source.vS("elementarraymappath")!=source.vS("elementarraymapname"))
 throw new CacheException("XMLGetOps","You must specify an elementarraymappath for each elementarraymapname, and vice versa.");
 for(i=0;i<source.vS("elementarraymappath");i++)
-arrayMap.Q(source.Av("elementarraymappath",i),source.Av("elementarraymapname",i));
+arrayMap.Put(source.Av("elementarraymappath",i),source.Av("elementarraymapname",i));
 Handler.RM(arrayMap);
 AggregateMap=new ColumnMap();
 if(source.vS("aggregatepath")!=source.vS("aggregatename"))
 throw new CacheException("XMLGetOps","You must specify an aggregatepath for each aggregatename, and vice versa.");
 for(i=0;i<source.vS("aggregatepath");i++)
-AggregateMap.Q(source.Av("aggregatepath",i),source.Av("aggregatename",i));
+AggregateMap.Put(source.Av("aggregatepath",i),source.Av("aggregatename",i));
 Handler.RR(AggregateMap);
 Handler.RH(StringUtil2.IfEmpty(source.vI("aggregateformat"),DataPusher.F));
 ColumnMap delimitedMap=new ColumnMap();
 if(source.vS("delimitedpath")!=source.vS("delimitedname"))
 throw new CacheException("XMLGetOps","You must specify a delimitedpath for each delimitedname, and vice versa.");
 for(i=0;i<source.vS("delimitedpath");i++)
-delimitedMap.Q(source.Av("delimitedpath",i),source.Av("delimitedname",i));
+delimitedMap.Put(source.Av("delimitedpath",i),source.Av("delimitedname",i));
 Handler.RK(delimitedMap);
 Handler.RJ(StringUtil2.IfEmpty(source.vI("fielddelimiter"),","));
 SplitAggregates=new TypeMap<string,string>();
@@ -239,14 +239,14 @@ throw new CacheException("XMLGetOps","You must specify a splitaggregatepath for 
 for(i=0;i<source.vS("splitaggregatepath");i++)
 {
 if(!SplitAggregates.ContainsKey(source.Av("splitaggregatepath",i)))
-SplitAggregates.b(source.Av("splitaggregatepath",i),source.Av("splitaggregatename",i));
+SplitAggregates.Put(source.Av("splitaggregatepath",i),source.Av("splitaggregatename",i));
 }
 if(!StringUtil2.IsNullOrEmpty(source.vI("resultcodexpath")))
-elementMap.Q(source.vI("resultcodexpath"),"resultcodexpath");
+elementMap.Put(source.vI("resultcodexpath"),"resultcodexpath");
 if(!StringUtil2.IsNullOrEmpty(source.vI("resultsuccesscode")))
-elementMap.Q(source.vI("resultsuccesscode"),"resultsuccesscode");
+elementMap.Put(source.vI("resultsuccesscode"),"resultsuccesscode");
 if(!StringUtil2.IsNullOrEmpty(source.vI("")))
-elementMap.Q(source.vI(""),"errormsgxpath");
+elementMap.Put(source.vI(""),"errormsgxpath");
 ItemList<string> repeatElements=new ItemList<string>();
 for(i=0;i<source.vU().CB("repeatelement");i++)
 repeatElements.Add(source.Av("repeatelement",i));
@@ -262,11 +262,11 @@ if(LastError!=null)
 throw LastError;
 if(Handler.G().ContainsKey("resultcodexpath"))
 {
-if(!Handler.G().h("resultcodexpath").Get(0).ToLower().Equals(source.vI("resultsuccesscode").ToLower()))
-throw new CacheException("XMLGetOps",Handler.G().h("").Get(0));
+if(!Handler.G().Get("resultcodexpath").Get(0).ToLower().Equals(source.vI("resultsuccesscode").ToLower()))
+throw new CacheException("XMLGetOps",Handler.G().Get("").Get(0));
 }
 else if(Handler.G().ContainsKey("errormsgxpath"))
-throw new CacheException("XMLGetOps",Handler.G().h("").Get(0));
+throw new CacheException("XMLGetOps",Handler.G().Get("").Get(0));
 }
 else
 this.ExecuteRequest(source);
@@ -295,7 +295,7 @@ if(base.HttpConnection!=null && PushResponseHeaders)
 for(int i=0;i<Request.vS("pushresponseheader");i++)
 {
 string header=Request.Av("pushresponseheader",i).ToLower();
-row.Jl("header:"+header,(string)base.HttpConnection.G().T(header));
+row.Jl("header:"+header,(string)base.HttpConnection.G().Get(header));
 }
 }
 int aggregateCount=Request.vS("aggregatename");
@@ -329,13 +329,13 @@ string key=aggregateName+"["+j+"]";
 if(SplitAggregates.ContainsKey(key))
 {
 if(useVector)
-row.Jl(SplitAggregates.h(key),row.JO(index,j));
+row.Jl(SplitAggregates.Get(key),row.JO(index,j));
 else
-row.Jl(SplitAggregates.h(key),row.JO(name,j));
+row.Jl(SplitAggregates.Get(key),row.JO(name,j));
 }
 }
 if(SplitAggregates.ContainsKey(aggregateName))
-row.Jl(SplitAggregates.h(aggregateName),builder.ToString());
+row.Jl(SplitAggregates.Get(aggregateName),builder.ToString());
 }
 Request.vt();
 }

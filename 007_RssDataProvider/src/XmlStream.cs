@@ -128,7 +128,7 @@ namespace RssDataProvider
 			 xpath_dsn.w(0);
 			 xpstack_start = new int[64];
 			 xpstack_idx = -1;
-			 lookForFlattenRecords = jsdn != null && jsdn.b() > 0;
+			 lookForFlattenRecords = jsdn != null && jsdn.Count > 0;
 			 lookAheads = repeatLookAheads != null && repeatLookAheads.T() > 0;
 		}
 
@@ -166,7 +166,7 @@ namespace RssDataProvider
 		 {
 			 // jsdn maps normalized column paths to column names.
 			 jsdn = NormalizeKeys(inf, lowerCaseValues, compactPath);
-			 lookForFlattenRecords = inf != null && inf.b() > 0;
+			 lookForFlattenRecords = inf != null && inf.Count > 0;
 			 if (lookForFlattenRecords)
 			 {
 				 ClaimEnumerator it = jsdn.L();
@@ -186,7 +186,7 @@ namespace RssDataProvider
 							{
 								m_AttributesToFlatten = new ClaimCollection();
 							}
-							m_AttributesToFlatten.Q(StringHelper.Substring(temp, 0, at + atat), "");
+							m_AttributesToFlatten.Put(StringHelper.Substring(temp, 0, at + atat), "");
 						 }
 					}
 				 }
@@ -264,14 +264,14 @@ namespace RssDataProvider
 
 					if (fek_ftsr.Contains(m_Node) == false)
 					{
-						fek_ftsr.Q(m_Node, "");
+						fek_ftsr.Put(m_Node, "");
 					}
 					// Inside a wildcard repeat, the concrete child path (protector replaced by the
 					// node name) is marked as seen as well.
 					if (lookAheads && xml.o().Equals(m_Node) && m_Node.EndsWith("/" + XmlStreamBase.keyPeriodProtector))
 					{
 						 elementPath = StringHelper.Substring(m_Node, 0, m_Node.Length - 1) + m_Node_Under_Consideration;
-						 fek_ftsr.Q(elementPath, "");
+						 fek_ftsr.Put(elementPath, "");
 					}
 				 }
 				 else
@@ -544,7 +544,7 @@ namespace RssDataProvider
 			}
 			if (lookForFlattenRecords && jsdn.ContainsKey(full))
 			{
-				xml.q(full, (string)jsdn.T(full), flattenOutput ? null : xmlstr_path.ToString());
+				xml.q(full, (string)jsdn.Get(full), flattenOutput ? null : xmlstr_path.ToString());
 			}
 			else if (includeNulls && !exact && xml.u())
 			{
@@ -566,7 +566,7 @@ namespace RssDataProvider
 			string attrName = null;
 			if (lookForFlattenRecords && jsdn.ContainsKey(path))
 			{
-				xml.q(path, (string)jsdn.T(path), val);
+				xml.q(path, (string)jsdn.Get(path), val);
 			}
 			else if (includeNulls && !exact && xml.u())
 			{
@@ -661,7 +661,7 @@ namespace RssDataProvider
 			 string msg;
 			 if (xpath_wt.ContainsKey(val_to_check))
 			 {
-				 msg = (string)xpath_wt.T(val_to_check);
+				 msg = (string)xpath_wt.Get(val_to_check);
 			 }
 			 else
 			 {
@@ -669,7 +669,7 @@ namespace RssDataProvider
 				 {
 					if (JsonText.MatchesPattern((string)repeatLookAheads.i(i), val_to_check) && (((string)repeatLookAheads.i(i)).EndsWith(keyPeriodProtector) == false || SameDepth(val_to_check,(string)repeatLookAheads.i(i))))
 					{
-						xpath_wt.Q(val_to_check, repeatLookAheads.i(i));
+						xpath_wt.Put(val_to_check, repeatLookAheads.i(i));
 						 return (string)repeatLookAheads.i(i);
 					}
 				 }

@@ -121,7 +121,7 @@ namespace RssDataProvider
 			}
 			else
 			{
-				int size = input.b() * 2;
+				int size = input.Count * 2;
 				for (int i = 0;i < primeArray.Length;i++)
 				{
 					if (primeArray[i] > size)
@@ -135,10 +135,10 @@ namespace RssDataProvider
 				while (it.Cd())
 				{
 					string temp = (string)it.CR();
-					string val = (string)input.T(temp);
+					string val = (string)input.Get(temp);
 					string json = NormalizePath(temp, compactPath);
 					// val.ToLower() throws if a value is null while typeToString is true.
-					output.Q(json, typeToString ? val.ToLower() : val);
+					output.Put(json, typeToString ? val.ToLower() : val);
 				}
 				msg = output;
 			}

@@ -64,7 +64,7 @@ namespace RssDataProvider
 							{
 								temp = StringHelper.Substring(temp, 0, temp.Length - 3);
 							}
-							WRP.b(truePath + additionalAt, temp + additionalAt);
+							WRP.Put(truePath + additionalAt, temp + additionalAt);
 						}
 					}
 				 }
@@ -182,7 +182,7 @@ namespace RssDataProvider
 			{
 				if (WRP.ContainsKey(xpstr))
 				{
-					xpstr = WRP.h(xpstr);
+					xpstr = WRP.Get(xpstr);
 				}
 			}
 			if (repeatingElements)
@@ -190,7 +190,7 @@ namespace RssDataProvider
 				full = xpstr + "[" + stackOfOuterNodes.CurrentIndex() + "]";
 				if (jsdn.ContainsKey(full))
 				{
-					xml.q(full, (string)jsdn.T(full), flattenOutput ? null : xmlstr_path.ToString());
+					xml.q(full, (string)jsdn.Get(full), flattenOutput ? null : xmlstr_path.ToString());
 				}
 			}
 			if (exact)
@@ -201,7 +201,7 @@ namespace RssDataProvider
 			{
 				if (jsdn.ContainsKey(xpstr))
 				{
-					xml.q(xpstr, (string)jsdn.T(xpstr), flattenOutput ? null : xmlstr_path.ToString());
+					xml.q(xpstr, (string)jsdn.Get(xpstr), flattenOutput ? null : xmlstr_path.ToString());
 					if (xpstr.IndexOf('[') > 0)
 					{
 						base.StoreValue(keyname, true);
@@ -236,7 +236,7 @@ namespace RssDataProvider
 			{
 				if (WRP.ContainsKey(path))
 				{
-					path = WRP.h(path);
+					path = WRP.Get(path);
 				}
 			}
 			if (repeatingElements)
@@ -245,14 +245,14 @@ namespace RssDataProvider
 				full = StringHelper.Substring(path, 0, path.LastIndexOf('@')) + "[" + stackOfOuterNodes.CurrentIndex() + "]@" + name;
 				if (jsdn.ContainsKey(full))
 				{
-					xml.q(full, (string)jsdn.T(full), val);
+					xml.q(full, (string)jsdn.Get(full), val);
 				}
 			}
 			if (multipleSameNodeRepeatPath)
 			{
 				if (jsdn.ContainsKey(path))
 				{
-					xml.q(path, (string)jsdn.T(path), val);
+					xml.q(path, (string)jsdn.Get(path), val);
 					if (path.IndexOf("[") > 0)
 					{
 						 // Also stores under the plain element path so a non-indexed column is

@@ -63,23 +63,18 @@ internal class TypeMap<TKey, TValue> : IEnumerable<KeyValuePair<TKey, TValue>>
     public TypeMap() { map = new Dictionary<TKey, TValue>(); }
     public TypeMap(IEqualityComparer<TKey> comparer) { map = new Dictionary<TKey, TValue>(comparer); }
     public int Count => map.Count;
-    public int b() => map.Count;
-    public void Add(TKey key, TValue value) { b(key, value); }
+    public void Add(TKey key, TValue value) { Put(key, value); }
     /// <summary>Puts a value, replacing the one held under the key.</summary>
-    public void b(TKey key, TValue value)
+    public void Put(TKey key, TValue value)
     {
         if (!map.ContainsKey(key)) order.Add(key);
         map[key] = value;
     }
-    public void Q(TKey key, TValue value) { b(key, value); }
-    public void Put(TKey key, TValue value) { b(key, value); }
     /// <summary>A walker over a copy of the keys (the map may change meanwhile).</summary>
     public DictionaryCursor GetKeyCursor() => new DictionaryCursor(order);
     public bool ContainsKey(TKey key) => key != null && map.ContainsKey(key);
     /// <summary>The value under the key, or the default when there is none.</summary>
-    public TValue h(TKey key) { TValue v; return key != null && map.TryGetValue(key, out v) ? v : default(TValue); }
-    public TValue T(TKey key) => h(key);
-    public TValue Get(TKey key) => h(key);
+    public TValue Get(TKey key) { TValue v; return key != null && map.TryGetValue(key, out v) ? v : default(TValue); }
     public void Remove(TKey key) { if (map.Remove(key)) order.Remove(key); }
     public void Clear() { map.Clear(); order.Clear(); }
     public IList<TKey> Keys => order;
@@ -101,8 +96,8 @@ internal class ColumnMap : TypeMap<object, object>
 {
     public DictionaryCursor GetCursor() => new DictionaryCursor(this);
     public DictionaryCursor L() => GetCursor();
-    public object GetValue(object key) => h(key);
-    public void add(object key, object value) => b(key, value);
+    public object GetValue(object key) => Get(key);
+    public void add(object key, object value) => Put(key, value);
 }
 
 /// <summary>Walks the keys of a map: Cd()/CanRead() move on, CR()/GetCurrent() give the key.</summary>

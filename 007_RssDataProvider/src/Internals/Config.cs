@@ -133,7 +133,7 @@ namespace RssDataProvider
         public global::ColumnMap CW()
         {
             global::ColumnMap map = new global::ColumnMap();
-            for (int i = 0; i < names.Count; i++) map.Q(names[i], i);
+            for (int i = 0; i < names.Count; i++) map.Put(names[i], i);
             return map;
         }
 

@@ -195,9 +195,9 @@ namespace RssDataProvider
                         AddValue(row, name, value ?? "");
                     }
                 }
-                object aggregate = aggregateMap.h(relative);
+                object aggregate = aggregateMap.Get(relative);
                 if (aggregate != null) AddValue(row, (string)aggregate, element.OuterXml);
-                object delimited = delimitedMap.h(relative);
+                object delimited = delimitedMap.Get(relative);
                 if (delimited != null && value != null)
                 {
                     string prev = row.Get((string)delimited);
@@ -224,13 +224,13 @@ namespace RssDataProvider
         /// <summary>Keeps the values at the element-map and array-map paths by their names.</summary>
         private void KeepMapped(string path, string value)
         {
-            object name = elementMap.h(path) ?? arrayMap.h(path);
+            object name = elementMap.Get(path) ?? arrayMap.Get(path);
             if (name == null || value == null) return;
-            StringList<string> list = found.h((string)name);
+            StringList<string> list = found.Get((string)name);
             if (list == null)
             {
                 list = new StringList<string>();
-                found.b((string)name, list);
+                found.Put((string)name, list);
             }
             list.Add(value);
         }

@@ -34,7 +34,7 @@ namespace RssDataProvider
                     int status;
                     string reason;
                     global::ColumnMap headers = ReadHead(stream, out status, out reason);
-                    string location = (string)headers.T("location");
+                    string location = (string)headers.Get("location");
                     if (status >= 300 && status < 400 && location != null && redirects < 5)
                     {
                         uri = new Uri(uri, location);
@@ -44,7 +44,7 @@ namespace RssDataProvider
                     if (sink != null) sink.OnStatus(status, reason);
                     foreach (System.Collections.Generic.KeyValuePair<object, object> h in headers)
                     {
-                        responseHeaders.Q(h.Key, h.Value);
+                        responseHeaders.Put(h.Key, h.Value);
                         if (sink != null) sink.ApplyHeader(HeaderName((string)h.Key), (string)h.Value);
                     }
                     ReadBody(stream, headers);
@@ -195,7 +195,7 @@ namespace RssDataProvider
             while (!string.IsNullOrEmpty(line = ReadLine(stream)))
             {
                 int colon = line.IndexOf(':');
-                if (colon > 0) headers.Q(line.Substring(0, colon).Trim().ToLowerInvariant(), line.Substring(colon + 1).Trim());
+                if (colon > 0) headers.Put(line.Substring(0, colon).Trim().ToLowerInvariant(), line.Substring(colon + 1).Trim());
             }
             return headers;
         }
@@ -203,7 +203,7 @@ namespace RssDataProvider
         private void ReadBody(Stream stream, global::ColumnMap headers)
         {
             long position = 0;
-            if (StringUtil2.EqualsIgnoreCase((string)headers.T("transfer-encoding"), "chunked"))
+            if (StringUtil2.EqualsIgnoreCase((string)headers.Get("transfer-encoding"), "chunked"))
             {
                 while (true)
                 {
@@ -218,7 +218,7 @@ namespace RssDataProvider
                 while (!string.IsNullOrEmpty(ReadLine(stream))) { }
                 return;
             }
-            long length = StringUtil2.IsNullOrEmpty((string)headers.T("content-length")) ? -1 : long.Parse((string)headers.T("content-length"), CultureInfo.InvariantCulture);
+            long length = StringUtil2.IsNullOrEmpty((string)headers.Get("content-length")) ? -1 : long.Parse((string)headers.Get("content-length"), CultureInfo.InvariantCulture);
             byte[] buffer = new byte[10240];
             while (length != 0)
             {

@@ -154,7 +154,7 @@ namespace RssDataProvider
         public void SetHTTPReadResultSet(bool value) { readResultSet = value; }
         public void SetHTTPErrorMsgPath(string value) { errorMessagePath = value; }
         public void SetHTTPContentType(string value) { contentType = value; }
-        public void AddHeader(string name, string value) { if (!StringUtil2.IsNullOrEmpty(name)) headers.Q(name, value); }
+        public void AddHeader(string name, string value) { if (!StringUtil2.IsNullOrEmpty(name)) headers.Put(name, value); }
 
         /// <summary>The error-message paths (the first is the one the request was given).</summary>
         public ColumnList<string> dW()
@@ -238,7 +238,7 @@ namespace RssDataProvider
                 if (sink != null) sink.OnStatus((int)response.StatusCode, response.StatusDescription);
                 foreach (string name in response.Headers.AllKeys)
                 {
-                    responseHeaders.Q(name.ToLowerInvariant(), response.Headers[name]);
+                    responseHeaders.Put(name.ToLowerInvariant(), response.Headers[name]);
                     if (sink != null) sink.ApplyHeader(name, response.Headers[name]);
                 }
                 using (Stream body = response.GetResponseStream())

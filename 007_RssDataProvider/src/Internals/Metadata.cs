@@ -24,8 +24,6 @@ namespace RssDataProvider
         /// <summary>A map sized for a number of keys (the size is only a hint).</summary>
         public ClaimCollection(int capacity) : this() { }
 
-        public void Put(string key, object value) => b(key, value);
-
         public int GetCount() => Count;
 
         public bool Contains(string key) => ContainsKey(key);
@@ -644,7 +642,7 @@ namespace RssDataProvider
         /// <summary>Whether the table (or, unnamed, the query's one table) has the column.</summary>
         public bool HasColumn(string table, string column)
         {
-            IRowReader columns = table == null ? null : tables.h(table.ToLower());
+            IRowReader columns = table == null ? null : tables.Get(table.ToLower());
             if (columns == null) foreach (KeyValuePair<string, IRowReader> t in tables) { columns = t.Value; break; }
             return columns == null || columns.GetColumnIndex(column, null) >= 0;
         }

@@ -82,7 +82,7 @@ namespace RssDataProvider
                     string value = Uri.UnescapeDataString(pair.Substring(eq + 1));
                     if (name == "oauth_token") c.SetToken(value);
                     else if (name == "oauth_token_secret") c.SetTokenSecret(value);
-                    else c.GetParameters().Q(name, value);
+                    else c.GetParameters().Put(name, value);
                 }
                 return;
             }
@@ -132,7 +132,7 @@ namespace RssDataProvider
             DictionaryCursor extra = c.GetParameters().L();
             while (extra.Cd())
             {
-                Field(form, (string)extra.CR(), (string)c.GetParameters().T(extra.CR()));
+                Field(form, (string)extra.CR(), (string)c.GetParameters().Get(extra.CR()));
             }
             JsonNavigator json = new JsonNavigator();
             json.B(Post(c.GetAccessTokenUrl(), form.ToString(), authorization));
@@ -141,10 +141,10 @@ namespace RssDataProvider
             for (int n = 1; n <= json.R(); n++)
             {
                 json.N("/json/[" + n + "]");
-                parameters.Q(json.GetName(), json.p());
+                parameters.Put(json.GetName(), json.p());
                 json.N("/json");
             }
-            c.SetToken((string)parameters.T("access_token"));
+            c.SetToken((string)parameters.Get("access_token"));
             parameters.Remove("access_token");
             c.SetParameters(parameters);
         }

@@ -229,7 +229,7 @@ namespace RssDataProvider
             {
                 if (name.StartsWith(prefix, StringComparison.OrdinalIgnoreCase) && name.Length > prefix.Length)
                 {
-                    map.Q(name.Substring(prefix.Length), settings.Get(name));
+                    map.Put(name.Substring(prefix.Length), settings.Get(name));
                 }
             }
             return map;
