@@ -989,13 +989,13 @@ namespace RssDataProvider
             // its key is not already present.
             h = StringUtil2.GetPrefixedValues(d, "OAuthParam:*");
             i = g.L();
-            while (i.Cd())
+            while (i.MoveNext())
             {
                 if (h == null)
                 {
                     h = new ColumnMap();
                 }
-                j = i.CR();
+                j = i.GetCurrent();
                 if (!h.ContainsKey(j))
                 {
                     h.Put(j, g.Get(j));
@@ -1033,9 +1033,9 @@ namespace RssDataProvider
                 a.AC("OAuthAccessTokenSecret", e.GetTokenSecret());
             }
             n = e.GetParameters().L();
-            while (n.Cd())
+            while (n.MoveNext())
             {
-                o = (string)n.CR();
+                o = (string)n.GetCurrent();
                 // expires_in and refresh_token are sent under their own output names. Every other
                 // server parameter is sent as OAuthParam:name.
                 if (StringUtil.EqualsIgnoreCase(o, "expires_in"))

@@ -184,9 +184,9 @@ namespace RssDataProvider
 						ColumnNames = new string[record.CW().Count];
 						DictionaryCursor names = StringUtil2.GetCursor(record.CW());
 
-						while (names.Cd())
+						while (names.MoveNext())
 						{
-							string columnName = (string) names.CR();
+							string columnName = (string) names.GetCurrent();
 							int indexno = (int) record.CW().Get(columnName);
 
 							ColumnNames[indexno] = columnName;

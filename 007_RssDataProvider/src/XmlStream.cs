@@ -170,9 +170,9 @@ namespace RssDataProvider
 			 if (lookForFlattenRecords)
 			 {
 				 ClaimEnumerator it = jsdn.L();
-				 while (it.Cd())
+				 while (it.MoveNext())
 				 {
-					string temp = (string)it.CR();
+					string temp = (string)it.GetCurrent();
 					// Only an "[@" in the last step marks an attribute filter; the element path in
 					// front of it is kept in m_AttributesToFlatten.
 					if (temp.Contains("[@"))

@@ -132,9 +132,9 @@ namespace RssDataProvider
 				}
 				ClaimCollection output = new ClaimCollection(size);
 				ClaimEnumerator it = input.L();
-				while (it.Cd())
+				while (it.MoveNext())
 				{
-					string temp = (string)it.CR();
+					string temp = (string)it.GetCurrent();
 					string val = (string)input.Get(temp);
 					string json = NormalizePath(temp, compactPath);
 					// val.ToLower() throws if a value is null while typeToString is true.

@@ -36,9 +36,9 @@ namespace RssDataProvider
 			if (lookForFlattenRecords)
 			{
 				 ClaimEnumerator it = jsdn.L();
-				 while (it.Cd())
+				 while (it.MoveNext())
 				 {
-					 string temp = (string)it.CR();
+					 string temp = (string)it.GetCurrent();
 					 string additionalAt = "";
 					 int firstAt = temp.IndexOf('@');
 					if (firstAt > 0)

@@ -100,16 +100,14 @@ internal class ColumnMap : TypeMap<object, object>
     public void add(object key, object value) => Put(key, value);
 }
 
-/// <summary>Walks the keys of a map: Cd()/CanRead() move on, CR()/GetCurrent() give the key.</summary>
+/// <summary>Walks the keys of a map: MoveNext()/CanRead() move on, GetCurrent() gives the key.</summary>
 internal class DictionaryCursor
 {
     private readonly object[] keys;
     private int index = -1;
     public DictionaryCursor(ColumnMap map) { keys = new List<object>(map.Keys).ToArray(); }
     public DictionaryCursor(IEnumerable keys) { List<object> copy = new List<object>(); foreach (object k in keys) copy.Add(k); this.keys = copy.ToArray(); }
-    public bool Cd() => ++index < keys.Length;
-    public bool MoveNext() => Cd();
-    public bool CanRead() => Cd();
-    public object CR() => keys[index];
+    public bool MoveNext() => ++index < keys.Length;
+    public bool CanRead() => MoveNext();
     public object GetCurrent() => keys[index];
 }

@@ -28,7 +28,7 @@ namespace RssDataProvider
 
         public bool Contains(string key) => ContainsKey(key);
 
-        /// <summary>The keys, walked with Cd (next) and CR (the current key).</summary>
+        /// <summary>The keys, walked with MoveNext and GetCurrent (the current key).</summary>
         public ClaimEnumerator L() => new ClaimEnumerator(new List<string>(Keys));
     }
 
@@ -39,9 +39,9 @@ namespace RssDataProvider
 
         public ClaimEnumerator(List<string> keys) { this.keys = keys; }
 
-        public bool Cd() => ++index < keys.Count;
+        public bool MoveNext() => ++index < keys.Count;
 
-        public object CR() => keys[index];
+        public object GetCurrent() => keys[index];
     }
 
     /// <summary>A list of values of any kind (the values of one positional row).</summary>

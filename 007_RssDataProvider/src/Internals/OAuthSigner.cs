@@ -130,9 +130,9 @@ namespace RssDataProvider
                 Field(form, "client_secret", c.GetClientSecret());
             }
             DictionaryCursor extra = c.GetParameters().L();
-            while (extra.Cd())
+            while (extra.MoveNext())
             {
-                Field(form, (string)extra.CR(), (string)c.GetParameters().Get(extra.CR()));
+                Field(form, (string)extra.GetCurrent(), (string)c.GetParameters().Get(extra.GetCurrent()));
             }
             JsonNavigator json = new JsonNavigator();
             json.B(Post(c.GetAccessTokenUrl(), form.ToString(), authorization));
