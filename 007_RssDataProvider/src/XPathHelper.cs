@@ -988,7 +988,7 @@ namespace RssDataProvider
             // Explicit OAuthParam:* inputs take precedence. A context parameter is added only when
             // its key is not already present.
             h = StringUtil2.GetPrefixedValues(d, "OAuthParam:*");
-            i = g.L();
+            i = g.GetCursor();
             while (i.MoveNext())
             {
                 if (h == null)
@@ -1032,7 +1032,7 @@ namespace RssDataProvider
             {
                 a.AC("OAuthAccessTokenSecret", e.GetTokenSecret());
             }
-            n = e.GetParameters().L();
+            n = e.GetParameters().GetCursor();
             while (n.MoveNext())
             {
                 o = (string)n.GetCurrent();

@@ -169,7 +169,7 @@ namespace RssDataProvider
 			 lookForFlattenRecords = inf != null && inf.Count > 0;
 			 if (lookForFlattenRecords)
 			 {
-				 ClaimEnumerator it = jsdn.L();
+				 ClaimEnumerator it = jsdn.GetKeyEnumerator();
 				 while (it.MoveNext())
 				 {
 					string temp = (string)it.GetCurrent();

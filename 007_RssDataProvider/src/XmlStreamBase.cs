@@ -131,7 +131,7 @@ namespace RssDataProvider
 					}
 				}
 				ClaimCollection output = new ClaimCollection(size);
-				ClaimEnumerator it = input.L();
+				ClaimEnumerator it = input.GetKeyEnumerator();
 				while (it.MoveNext())
 				{
 					string temp = (string)it.GetCurrent();

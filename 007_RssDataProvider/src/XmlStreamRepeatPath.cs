@@ -35,7 +35,7 @@ namespace RssDataProvider
 			ApplyFlattenKeys(inf, false);
 			if (lookForFlattenRecords)
 			{
-				 ClaimEnumerator it = jsdn.L();
+				 ClaimEnumerator it = jsdn.GetKeyEnumerator();
 				 while (it.MoveNext())
 				 {
 					 string temp = (string)it.GetCurrent();

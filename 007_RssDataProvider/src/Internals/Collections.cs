@@ -95,7 +95,6 @@ internal class ColumnMap<TKey, TValue> : TypeMap<TKey, TValue>
 internal class ColumnMap : TypeMap<object, object>
 {
     public DictionaryCursor GetCursor() => new DictionaryCursor(this);
-    public DictionaryCursor L() => GetCursor();
     public object GetValue(object key) => Get(key);
     public void add(object key, object value) => Put(key, value);
 }

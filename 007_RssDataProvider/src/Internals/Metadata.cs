@@ -29,7 +29,7 @@ namespace RssDataProvider
         public bool Contains(string key) => ContainsKey(key);
 
         /// <summary>The keys, walked with MoveNext and GetCurrent (the current key).</summary>
-        public ClaimEnumerator L() => new ClaimEnumerator(new List<string>(Keys));
+        public ClaimEnumerator GetKeyEnumerator() => new ClaimEnumerator(new List<string>(Keys));
     }
 
     internal sealed class ClaimEnumerator

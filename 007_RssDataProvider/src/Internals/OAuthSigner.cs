@@ -129,7 +129,7 @@ namespace RssDataProvider
                 Field(form, "client_id", c.GetClientId());
                 Field(form, "client_secret", c.GetClientSecret());
             }
-            DictionaryCursor extra = c.GetParameters().L();
+            DictionaryCursor extra = c.GetParameters().GetCursor();
             while (extra.MoveNext())
             {
                 Field(form, (string)extra.GetCurrent(), (string)c.GetParameters().Get(extra.GetCurrent()));
