@@ -231,27 +231,22 @@ namespace Twitter.Connector
     }
 
     /// <summary>
-    /// Typed hash table: V puts, M gets (default when missing), Add adds; i is a cursor over the
-    /// keys in the order they were first put, B their number.
+    /// Typed hash table: Add puts, Get gets (default when missing); GetCursor is a cursor over the
+    /// keys in the order they were first put, Count their number.
     /// </summary>
     internal class IndexTable<TKey, TValue>
     {
         private readonly Dictionary<TKey, TValue> map = new Dictionary<TKey, TValue>();
         private readonly List<TKey> keys = new List<TKey>();
 
-        public void V(TKey key, TValue value)
+        public void Add(TKey key, TValue value)
         {
             if (!map.ContainsKey(key))
                 keys.Add(key);
             map[key] = value;
         }
 
-        public void Add(TKey key, TValue value)
-        {
-            V(key, value);
-        }
-
-        public TValue M(TKey key)
+        public TValue Get(TKey key)
         {
             TValue value;
             return map.TryGetValue(key, out value) ? value : default(TValue);
@@ -262,7 +257,7 @@ namespace Twitter.Connector
             return map.ContainsKey(key);
         }
 
-        public Cursor i()
+        public Cursor GetCursor()
         {
             object[] items = new object[keys.Count];
             for (int n = 0; n < keys.Count; n++)
@@ -270,7 +265,7 @@ namespace Twitter.Connector
             return new Cursor(items);
         }
 
-        public int B()
+        public int Count()
         {
             return keys.Count;
         }

@@ -125,12 +125,12 @@ namespace Twitter.Connector
         {
             if (types == null)
                 return null;
-            Cursor keys = types.i();
+            Cursor keys = types.GetCursor();
             while (keys.MoveNext())
             {
                 string key = (string)keys.GetCurrent();
                 if (key.EndsWith("." + suffix, StringComparison.Ordinal))
-                    return types.M(key);
+                    return types.Get(key);
             }
             return null;
         }

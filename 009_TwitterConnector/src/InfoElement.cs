@@ -109,7 +109,7 @@ namespace Twitter.Connector
 															skip = !attribute.B().Equals("other");
 															if (!skip)
 															{
-																others.V("other:" + attrName, attrValue);
+																others.Add("other:" + attrName, attrValue);
 															}
 															else
 															{
@@ -140,11 +140,11 @@ namespace Twitter.Connector
 				text.Append("\" connection=\"").Append(connection);
 				text.Append("\" restrictuser=\"").Append(restrictUser);
 				text.Append("\" restrictrole=\"").Append(restrictRole);
-				Cursor keys = others.i();
+				Cursor keys = others.GetCursor();
 				while (keys.MoveNext())
 				{
 					string key = (string)keys.GetCurrent();
-					text.Append("\" ").Append(key).Append("=\"").Append(others.M(key));
+					text.Append("\" ").Append(key).Append("=\"").Append(others.Get(key));
 				}
 				text.Append("\" ");
 				bool skip = validate == -1;

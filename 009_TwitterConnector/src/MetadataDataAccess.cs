@@ -186,7 +186,7 @@ namespace Twitter.Connector {
                 ColumnInfo[] cols = GetColumns(t.GetCatalog(), t.GetSchema(), t.GetName());
 
                 if (!StringHelper.IsNullOrEmpty(stmt.GetTableName())) {
-                    formatters.V(stmt.GetTableName().ToLower(), new ColumnSource(cols));
+                    formatters.Add(stmt.GetTableName().ToLower(), new ColumnSource(cols));
                 }
 
                 MetadataColumnResolver binder = new MetadataColumnResolver(this.connection);

@@ -442,12 +442,12 @@ namespace Twitter.Connector
 
         public ColumnInfo Find(string table, string column)
         {
-            ColumnSource columns = table == null ? null : tables.M(table.ToLower());
-            if (columns == null && tables.B() > 0)
+            ColumnSource columns = table == null ? null : tables.Get(table.ToLower());
+            if (columns == null && tables.Count() > 0)
             {
-                Cursor keys = tables.i();
+                Cursor keys = tables.GetCursor();
                 keys.MoveNext();
-                columns = tables.M((string)keys.GetCurrent());
+                columns = tables.Get((string)keys.GetCurrent());
             }
             return columns == null ? null : ColumnResolver.GetColumn(column, columns);
         }

@@ -30,7 +30,7 @@ namespace Twitter.Connector {
 				// object is filled in afterwards, so the entry sees each script as it is added.
 				IndexTable<string, string> providerScripts	= new IndexTable<string, string> ();
 				// Upper-cased to match the key that Instance(string) builds from its argument.
-				providers.V ("Twitter".ToUpper(),	providerScripts);
+				providers.Add ("Twitter".ToUpper(),	providerScripts);
 				
 				// AccountSettings
 				txt = new System.Text.StringBuilder ();
@@ -74,7 +74,7 @@ namespace Twitter.Connector {
 				txt.Append ("  </mirorel:script>");
 				// The key must be the upper-cased file name, because Lookup upper-cases the name
 				// it is given before searching.
-				providerScripts.V ("ACCOUNTSETTINGS.RSD",	txt.ToString ());
+				providerScripts.Add ("ACCOUNTSETTINGS.RSD",	txt.ToString ());
 				
 				//-------------------------------------------------------------
 				// AdAccounts
@@ -107,7 +107,7 @@ namespace Twitter.Connector {
 				txt.Append ("    </mirorel:call>");
 				txt.Append ("  </mirorel:script>");
 				txt.Append ("  </mirorel:script>");
-				providerScripts.V ("ADACCOUNTS.RSD",	txt.ToString ());
+				providerScripts.Add ("ADACCOUNTS.RSD",	txt.ToString ());
 				//-------------------------------------------------------------
 				// AdAvailableAudiences
 				txt = new System.Text.StringBuilder ();
@@ -128,7 +128,7 @@ namespace Twitter.Connector {
 				txt.Append ("    </mirorel:call>");
 				txt.Append ("  </mirorel:script>");
 				txt.Append ("  </mirorel:script>");
-				providerScripts.V ("ADAVAILABLEAUDIENCES.RSD",	txt.ToString ());
+				providerScripts.Add ("ADAVAILABLEAUDIENCES.RSD",	txt.ToString ());
 				//-------------------------------------------------------------
 				// AdCampaigns
 				txt = new System.Text.StringBuilder ();
@@ -159,7 +159,7 @@ namespace Twitter.Connector {
 				txt.Append ("      <mirorel:push item=\"out\"/>");
 				txt.Append ("    </mirorel:call>");
 				txt.Append ("  </mirorel:script></mirorel:script>");
-				providerScripts.V ("ADCAMPAIGNS.RSD",	txt.ToString ());
+				providerScripts.Add ("ADCAMPAIGNS.RSD",	txt.ToString ());
 				//-------------------------------------------------------------
 				// AdFundingInstruments
 				txt = new System.Text.StringBuilder ();
@@ -192,7 +192,7 @@ namespace Twitter.Connector {
 				txt.Append ("    </mirorel:call>");
 				txt.Append ("  </mirorel:script>");
 				txt.Append ("  </mirorel:script>");
-				providerScripts.V ("ADFUNDINGINSTRUMENTS.RSD",	txt.ToString ());
+				providerScripts.Add ("ADFUNDINGINSTRUMENTS.RSD",	txt.ToString ());
 				//-------------------------------------------------------------
 				// AdInsights
 				txt = new System.Text.StringBuilder ();
@@ -218,7 +218,7 @@ namespace Twitter.Connector {
 				txt.Append ("    </mirorel:call>");
 				txt.Append ("  </mirorel:script>");
 				txt.Append ("  </mirorel:script>");
-				providerScripts.V ("ADINSIGHTS.RSD",	txt.ToString ());
+				providerScripts.Add ("ADINSIGHTS.RSD",	txt.ToString ());
 				//-------------------------------------------------------------
 				// AdLineItems
 				txt = new System.Text.StringBuilder ();
@@ -263,7 +263,7 @@ namespace Twitter.Connector {
 				txt.Append ("      <mirorel:push item=\"out\"/>");
 				txt.Append ("    </mirorel:call>");
 				txt.Append ("  </mirorel:script></mirorel:script>");
-				providerScripts.V ("ADLINEITEMS.RSD",	txt.ToString ());
+				providerScripts.Add ("ADLINEITEMS.RSD",	txt.ToString ());
 				//-------------------------------------------------------------
 				// AdPromotedTweets
 				txt = new System.Text.StringBuilder ();
@@ -290,7 +290,7 @@ namespace Twitter.Connector {
 				txt.Append ("    </mirorel:call>");
 				txt.Append ("  </mirorel:script>");
 				txt.Append ("  </mirorel:script>");
-				providerScripts.V ("ADPROMOTEDTWEETS.RSD",	txt.ToString ());
+				providerScripts.Add ("ADPROMOTEDTWEETS.RSD",	txt.ToString ());
 				//-------------------------------------------------------------
 				// AdStats
 				txt = new System.Text.StringBuilder ();
@@ -402,7 +402,7 @@ namespace Twitter.Connector {
 				txt.Append ("    </mirorel:call>");
 				txt.Append ("  </mirorel:script>");
 				txt.Append ("  </mirorel:script>");
-				providerScripts.V ("ADSTATS.RSD",	txt.ToString ());
+				providerScripts.Add ("ADSTATS.RSD",	txt.ToString ());
 				//-------------------------------------------------------------
 				// DirectMessages
 				txt = new System.Text.StringBuilder ();
@@ -462,7 +462,7 @@ namespace Twitter.Connector {
 				txt.Append ("    </mirorel:call>");
 				txt.Append ("  </mirorel:script>");
 				txt.Append ("  </mirorel:script>");
-				providerScripts.V ("DIRECTMESSAGES.RSD",	txt.ToString ());
+				providerScripts.Add ("DIRECTMESSAGES.RSD",	txt.ToString ());
 				//-------------------------------------------------------------
 				// Favorites
 				txt = new System.Text.StringBuilder ();
@@ -520,7 +520,7 @@ namespace Twitter.Connector {
 				txt.Append ("    </mirorel:call>");
 				txt.Append ("  </mirorel:script>");
 				txt.Append ("  </mirorel:script>");
-				providerScripts.V ("FAVORITES.RSD",	txt.ToString ());
+				providerScripts.Add ("FAVORITES.RSD",	txt.ToString ());
 				//-------------------------------------------------------------
 				// Followers
 				txt = new System.Text.StringBuilder ();
@@ -577,7 +577,7 @@ namespace Twitter.Connector {
 				txt.Append ("    </mirorel:call>");
 				txt.Append ("  </mirorel:script>");
 				txt.Append ("  </mirorel:script>");
-				providerScripts.V ("FOLLOWERS.RSD",	txt.ToString ());
+				providerScripts.Add ("FOLLOWERS.RSD",	txt.ToString ());
 				//-------------------------------------------------------------
 				// Following
 				txt = new System.Text.StringBuilder ();
@@ -640,7 +640,7 @@ namespace Twitter.Connector {
 				txt.Append ("    </mirorel:call>");
 				txt.Append ("  </mirorel:script>");
 				txt.Append ("  </mirorel:script>");
-				providerScripts.V ("FOLLOWING.RSD",	txt.ToString ());
+				providerScripts.Add ("FOLLOWING.RSD",	txt.ToString ());
 				//-------------------------------------------------------------
 				// ListMembers
 				txt = new System.Text.StringBuilder ();
@@ -685,7 +685,7 @@ namespace Twitter.Connector {
 				txt.Append ("    </mirorel:call>");
 				txt.Append ("  </mirorel:script>");
 				txt.Append ("  </mirorel:script>");
-				providerScripts.V ("LISTMEMBERS.RSD",	txt.ToString ());
+				providerScripts.Add ("LISTMEMBERS.RSD",	txt.ToString ());
 				//-------------------------------------------------------------
 				// Lists
 				txt = new System.Text.StringBuilder ();
@@ -721,7 +721,7 @@ namespace Twitter.Connector {
 				txt.Append ("    </mirorel:call>");
 				txt.Append ("  </mirorel:script>");
 				txt.Append ("  </mirorel:script>");
-				providerScripts.V ("LISTS.RSD",	txt.ToString ());
+				providerScripts.Add ("LISTS.RSD",	txt.ToString ());
 				//-------------------------------------------------------------
 				// ListSubscribers
 				txt = new System.Text.StringBuilder ();
@@ -765,7 +765,7 @@ namespace Twitter.Connector {
 				txt.Append ("    </mirorel:call>");
 				txt.Append ("  </mirorel:script>");
 				txt.Append ("  </mirorel:script>");
-				providerScripts.V ("LISTSUBSCRIBERS.RSD",	txt.ToString ());
+				providerScripts.Add ("LISTSUBSCRIBERS.RSD",	txt.ToString ());
 				//-------------------------------------------------------------
 				// Mentions
 				txt = new System.Text.StringBuilder ();
@@ -808,7 +808,7 @@ namespace Twitter.Connector {
 				txt.Append ("    </mirorel:call>");
 				txt.Append ("  </mirorel:script>");
 				txt.Append ("  </mirorel:script>");
-				providerScripts.V ("MENTIONS.RSD",	txt.ToString ());
+				providerScripts.Add ("MENTIONS.RSD",	txt.ToString ());
 				//-------------------------------------------------------------
 				// Retweets
 				txt = new System.Text.StringBuilder ();
@@ -853,7 +853,7 @@ namespace Twitter.Connector {
 				txt.Append ("    </mirorel:call>");
 				txt.Append ("  </mirorel:script>");
 				txt.Append ("  </mirorel:script>");
-				providerScripts.V ("RETWEETS.RSD",	txt.ToString ());
+				providerScripts.Add ("RETWEETS.RSD",	txt.ToString ());
 				//-------------------------------------------------------------
 				// Sys_Connect
 				txt = new System.Text.StringBuilder ();
@@ -864,7 +864,7 @@ namespace Twitter.Connector {
 				txt.Append ("  </mirorel:info>  ");
 				txt.Append ("  <mirorel:call op=\"twitteradoTestConnection\"/>");
 				txt.Append ("  </mirorel:script>");
-				providerScripts.V ("SYS_CONNECT.RSD",	txt.ToString ());
+				providerScripts.Add ("SYS_CONNECT.RSD",	txt.ToString ());
 				//-------------------------------------------------------------
 				// Trends
 				txt = new System.Text.StringBuilder ();
@@ -894,7 +894,7 @@ namespace Twitter.Connector {
 				txt.Append ("    </mirorel:call>");
 				txt.Append ("  </mirorel:script>");
 				txt.Append ("  </mirorel:script>");
-				providerScripts.V ("TRENDS.RSD",	txt.ToString ());
+				providerScripts.Add ("TRENDS.RSD",	txt.ToString ());
 				//-------------------------------------------------------------
 				// Tweets
 				txt = new System.Text.StringBuilder ();
@@ -981,7 +981,7 @@ namespace Twitter.Connector {
 				txt.Append ("    </mirorel:call>");
 				txt.Append ("  </mirorel:script>");
 				txt.Append ("  </mirorel:script>");
-				providerScripts.V ("TWEETS.RSD",	txt.ToString ());
+				providerScripts.Add ("TWEETS.RSD",	txt.ToString ());
 				//-------------------------------------------------------------
 				// TweetStream
 				txt = new System.Text.StringBuilder ();
@@ -1018,7 +1018,7 @@ namespace Twitter.Connector {
 				txt.Append ("    </mirorel:call>");
 				txt.Append ("  </mirorel:script> ");
 				txt.Append (" </mirorel:script>");
-				providerScripts.V ("TWEETSTREAM.RSD",	txt.ToString ());
+				providerScripts.Add ("TWEETSTREAM.RSD",	txt.ToString ());
 				//-------------------------------------------------------------
 				// Users
 				txt = new System.Text.StringBuilder ();
@@ -1082,7 +1082,7 @@ namespace Twitter.Connector {
 				txt.Append ("    </mirorel:call>");
 				txt.Append ("  </mirorel:script>");
 				txt.Append ("  </mirorel:script>");
-				providerScripts.V ("USERS.RSD",	txt.ToString ());
+				providerScripts.Add ("USERS.RSD",	txt.ToString ());
 				
 				//-------------------------------------------------------------
 				// Stored Procedures
@@ -1163,7 +1163,7 @@ namespace Twitter.Connector {
 				sp.Append ("		<mirorel:push item=\"toOut\" />");
 				sp.Append ("	</mirorel:call>");
 				sp.Append ("</mirorel:script>");
-				providerScripts.V ("GEOSEARCH.MIROREL",	sp.ToString ());
+				providerScripts.Add ("GEOSEARCH.MIROREL",	sp.ToString ());
 				//-------------------------------------------------------------
 				// GetOAuthAccessToken
 				sp = new System.Text.StringBuilder ();
@@ -1192,7 +1192,7 @@ namespace Twitter.Connector {
 				sp.Append ("    <mirorel:push item=\"toout\"/>");
 				sp.Append ("  </mirorel:call>");
 				sp.Append ("  </mirorel:script>");
-				providerScripts.V ("GETOAUTHACCESSTOKEN.MIROREL",	sp.ToString ());
+				providerScripts.Add ("GETOAUTHACCESSTOKEN.MIROREL",	sp.ToString ());
 				//-------------------------------------------------------------
 				// GetOAuthAuthorizationURL
 				sp = new System.Text.StringBuilder ();
@@ -1215,7 +1215,7 @@ namespace Twitter.Connector {
 				sp.Append ("    <mirorel:push item=\"toout\"/>");
 				sp.Append ("  </mirorel:call>");
 				sp.Append ("  </mirorel:script>");
-				providerScripts.V ("GETOAUTHAUTHORIZATIONURL.MIROREL",	sp.ToString ());
+				providerScripts.Add ("GETOAUTHAUTHORIZATIONURL.MIROREL",	sp.ToString ());
 				//-------------------------------------------------------------
 				// GetRemainingRequests
 				sp = new System.Text.StringBuilder ();
@@ -1238,7 +1238,7 @@ namespace Twitter.Connector {
 				sp.Append ("    <mirorel:push item=\"toout\"/>");
 				sp.Append ("  </mirorel:call>");
 				sp.Append ("  </mirorel:script>");
-				providerScripts.V ("GETREMAININGREQUESTS.MIROREL",	sp.ToString ());
+				providerScripts.Add ("GETREMAININGREQUESTS.MIROREL",	sp.ToString ());
 				//-------------------------------------------------------------
 				// ReverseGeoSearch
 				sp = new System.Text.StringBuilder ();
@@ -1315,7 +1315,7 @@ namespace Twitter.Connector {
 				sp.Append ("		<mirorel:push item=\"toOut\" />");
 				sp.Append ("	</mirorel:call>");
 				sp.Append ("</mirorel:script>");
-				providerScripts.V ("REVERSEGEOSEARCH.MIROREL",	sp.ToString ());
+				providerScripts.Add ("REVERSEGEOSEARCH.MIROREL",	sp.ToString ());
 				//-------------------------------------------------------------
 				// UploadMedia
 				sp = new System.Text.StringBuilder ();
@@ -1333,7 +1333,7 @@ namespace Twitter.Connector {
 				sp.Append ("    <mirorel:push item=\"toout\" />");
 				sp.Append ("  </mirorel:call>");
 				sp.Append ("</mirorel:script>");
-				providerScripts.V ("UPLOADMEDIA.MIROREL",	sp.ToString ());
+				providerScripts.Add ("UPLOADMEDIA.MIROREL",	sp.ToString ());
 				//-------------------------------------------------------------
 				// SYS_ACTIVATELICENSE
 				sp = new System.Text.StringBuilder ();
@@ -1348,7 +1348,7 @@ namespace Twitter.Connector {
 				// apart by the inputs given.
 				sp.Append ("  <mirorel:push op=\"coreInstallLicense\"/>");
 				sp.Append ("</mirorel:script>");
-				providerScripts.V ("SYS_ACTIVATELICENSE.MIROREL",	sp.ToString ());
+				providerScripts.Add ("SYS_ACTIVATELICENSE.MIROREL",	sp.ToString ());
 				//-------------------------------------------------------------
 				// SYS_CLEARMETADATACACHE
 				sp = new System.Text.StringBuilder ();
@@ -1359,7 +1359,7 @@ namespace Twitter.Connector {
 				sp.Append ("  </mirorel:info>");
 				sp.Append ("  <mirorel:push op=\"coreClearMetadataCache\"/>");
 				sp.Append ("</mirorel:script>");
-				providerScripts.V ("SYS_CLEARMETADATACACHE.MIROREL",	sp.ToString ());
+				providerScripts.Add ("SYS_CLEARMETADATACACHE.MIROREL",	sp.ToString ());
 				//-------------------------------------------------------------
 				// SYS_INSTALLTRIALLICENSE
 				sp = new System.Text.StringBuilder ();
@@ -1371,7 +1371,7 @@ namespace Twitter.Connector {
 				sp.Append ("  </mirorel:info>");
 				sp.Append ("  <mirorel:push op=\"coreInstallLicense\"/>");
 				sp.Append ("</mirorel:script>");
-				providerScripts.V ("SYS_INSTALLTRIALLICENSE.MIROREL",	sp.ToString ());
+				providerScripts.Add ("SYS_INSTALLTRIALLICENSE.MIROREL",	sp.ToString ());
 				//-------------------------------------------------------------
 				// SYS_EXTENSIONCOLUMNS
 				sp = new System.Text.StringBuilder ();
@@ -1381,7 +1381,7 @@ namespace Twitter.Connector {
 				sp.Append ("  <mirorel:info title=\"sys_extensionColumns\" description=\"A list of extension columns\" other:isinternal=\"true\">");
 				sp.Append ("    <attr name=\"NextPageToken\" xs:type=\"string\" columnsize=\"255\" description=\"The token of the next page data.\" other:extension=\"api_call\" />");
 				sp.Append ("  </mirorel:info></mirorel:script>");
-				providerScripts.V ("SYS_EXTENSIONCOLUMNS.RSD",	sp.ToString ());
+				providerScripts.Add ("SYS_EXTENSIONCOLUMNS.RSD",	sp.ToString ());
 				//-------------------------------------------------------------
 			}
 		}
@@ -1394,7 +1394,7 @@ namespace Twitter.Connector {
 			  if (!string.IsNullOrEmpty (sTableName)) {
 				  string T = sTableName.ToUpperInvariant ();
 				  // ContainsKey is checked first, so M is only ever called for a key that exists.
-				  if (this.scripts.ContainsKey (T)) rc = this.scripts.M (T);
+				  if (this.scripts.ContainsKey (T)) rc = this.scripts.Get (T);
 			  }
 			  return rc;
 		}
@@ -1411,8 +1411,8 @@ namespace Twitter.Connector {
 		/// in the table's own order.
 		/// </summary>
 		public string[] GetKeys() {	
-			Cursor					t = this.scripts.i();
-			string[]				ret = new string[this.scripts.B()];
+			Cursor					t = this.scripts.GetCursor();
+			string[]				ret = new string[this.scripts.Count()];
 			int						i = 0;
 			while( t.MoveNext() )  ret[i++] = (string)t.GetCurrent();
 			return ret;			  
@@ -1433,7 +1433,7 @@ namespace Twitter.Connector {
 			SchemaCatalog	ret = new SchemaCatalog();
 			// Attaches the shared static table directly, so every instance for the same provider
 			// sees the same scripts.
-			if (providers.ContainsKey (key))	ret.scripts = providers.M (key);
+			if (providers.ContainsKey (key))	ret.scripts = providers.Get (key);
 			return ret;
 		}
 		/// <summary>

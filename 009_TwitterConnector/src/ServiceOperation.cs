@@ -2102,7 +2102,7 @@ namespace Twitter.Connector
 					{
 						value = StringHelper2.Substring(part, equals + 1).Trim();
 					}
-					result.V(key.ToLower(), value);
+					result.Add(key.ToLower(), value);
 				}
 			}
 			return result;
@@ -2114,7 +2114,7 @@ namespace Twitter.Connector
 			{
 				return null;
 			}
-			return compileOptions.M(name.ToLower());
+			return compileOptions.Get(name.ToLower());
 		}
 
 		public string GetCompileOptionOrDefault(string name, string defaultValue)
