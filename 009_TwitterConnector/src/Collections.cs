@@ -208,7 +208,7 @@ namespace Twitter.Connector
     }
 
     /// <summary>
-    /// Typed list of names: Add, M (item at index) and l (count).
+    /// Typed list of names: Add, Get (item at index) and Count.
     /// </summary>
     internal partial class StringCollection<T>
     {
@@ -219,12 +219,12 @@ namespace Twitter.Connector
             items.Add(item);
         }
 
-        public T M(int index)
+        public T Get(int index)
         {
             return items[index];
         }
 
-        public int l()
+        public int Count()
         {
             return items.Count;
         }

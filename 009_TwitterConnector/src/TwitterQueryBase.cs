@@ -216,8 +216,8 @@ namespace Twitter.Connector {
 
         }
 
-        for (int index = 0; index < names.l(); index++) {
-          this.Context.yL(names.M(index), this.Context.WQ(names.M(index)));
+        for (int index = 0; index < names.Count(); index++) {
+          this.Context.yL(names.Get(index), this.Context.WQ(names.Get(index)));
         }
 
         for (int index = 0; index < recordKeys.Length; index++) {
