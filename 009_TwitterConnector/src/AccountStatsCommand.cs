@@ -149,9 +149,9 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
       // Clears the current row so that stale values from the last parsed record do not leak into
       // the emitted rows.
       Connection.Wn().LH(null);
-      for(int i = 0; i < rows.w(); i++)
+      for(int i = 0; i < rows.Count(); i++)
         {
-        ExecutionContext2 row = rows.DH(i);
+        ExecutionContext2 row = rows.Get(i);
         string[] names = row.WZ();
         for(int n = 0; n < names.Length; n++)
           {
@@ -162,7 +162,7 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
           }
         // Only the last row carries the overflow ids, so the caller can request the remaining
         // entities as the next page.
-        if(i == rows.w()-1 && overflow.Length() > 0)
+        if(i == rows.Count()-1 && overflow.Length() > 0)
           Connection.yL("nextpage", "(" + overflow.ToString() + ")");
         Connection.Ws();
 

@@ -96,8 +96,8 @@ internal class AudienceInsightsCommand: TwitterConnectorBase, ICommand, IResumab
       // taken only from the first entry.
       for(int index = 1; !StringHelper.IsNullOrEmpty(typeName) && !StringHelper.IsNullOrEmpty(percentage); index++)
         {
-        for(int i = 0; i < queryPairs.w(); i++)
-          context.yL(queryPairs.DH(i)[0],queryPairs.DH(i)[1]);
+        for(int i = 0; i < queryPairs.Count(); i++)
+          context.yL(queryPairs.Get(i)[0],queryPairs.Get(i)[1]);
         context.yL("Category",category);
         context.yL("Type",typeName);
         context.yL("Percentage",percentage);

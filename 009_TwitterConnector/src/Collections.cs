@@ -133,7 +133,7 @@ namespace Twitter.Connector
     }
 
     /// <summary>
-    /// Typed list used for collected results: Add, DH (item at index) and w (count).
+    /// Typed list used for collected results: Add, Get (item at index) and Count.
     /// </summary>
     internal class IResultSink<T> : IEnumerable<T>
     {
@@ -159,19 +159,19 @@ namespace Twitter.Connector
             return items.Contains(item);
         }
 
-        /// <summary>The items as an array (M; o for an array of the given element type).</summary>
-        public T[] M()
+        /// <summary>The items as an array (of the given element type, when one is given).</summary>
+        public T[] ToArray()
         {
             return items.ToArray();
         }
 
-        public T[] o(Type elementType)
+        public T[] ToArray(Type elementType)
         {
             return items.ToArray();
         }
 
         /// <summary>Adds every item of another sink.</summary>
-        public void Y(IResultSink<T> other)
+        public void AddAll(IResultSink<T> other)
         {
             items.AddRange(other.items);
         }
@@ -196,12 +196,12 @@ namespace Twitter.Connector
             items.Add(item);
         }
 
-        public T DH(int index)
+        public T Get(int index)
         {
             return items[index];
         }
 
-        public int w()
+        public int Count()
         {
             return items.Count;
         }

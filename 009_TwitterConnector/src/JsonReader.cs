@@ -51,7 +51,7 @@ namespace Twitter.Connector
         /// <summary>The rows read so far.</summary>
         public IResultSink<ExecutionContext2> l() { return rows; }
 
-        public int p() { return rows.w(); }
+        public int p() { return rows.Count(); }
 
         /// <summary>Reads the rows at path without emitting them.</summary>
         public void E(string text, string path)

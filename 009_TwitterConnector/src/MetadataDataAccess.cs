@@ -333,8 +333,8 @@ namespace Twitter.Connector {
                         }
                     }
 
-                    for (int i = 0; i < propNames.w(); i++) {
-                        var name = propNames.DH(i).ToLower();
+                    for (int i = 0; i < propNames.Count(); i++) {
+                        var name = propNames.Get(i).ToLower();
                         // Only session properties, prefixed _persist_, are appended as extra rows.
                         // Names containing rtk or the OAuth client id or secret are skipped,
                         // matched in lowercase.
@@ -357,7 +357,7 @@ namespace Twitter.Connector {
                             arr.Add("True");
                             arr.Add("True");
                             arr.Add(name);
-                            vals.M(arr.M(), PropertyMetadataCollection.e);
+                            vals.M(arr.ToArray(), PropertyMetadataCollection.e);
                         }
                     }
 
@@ -903,7 +903,7 @@ namespace Twitter.Connector {
                 return GetPrimaryKeyRows(catalog, scname, tbname);
             } else {
                 keys = GetPrimaryKeyRows(catalog, scname, tbname);
-                keys.Y(GetForeignKeyRows(catalog, scname, tbname, colname, 5, isUnMapped, customizedCols));
+                keys.AddAll(GetForeignKeyRows(catalog, scname, tbname, colname, 5, isUnMapped, customizedCols));
                 return keys;
             }
         }
@@ -1178,7 +1178,7 @@ namespace Twitter.Connector {
                 }
             }
 
-            ColumnSource ret = new ColumnSource(sysCatalogsColumns.o(typeof(EvdeFen.Sql.ColumnInfo)));
+            ColumnSource ret = new ColumnSource(sysCatalogsColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
             return ret;
         }
 
@@ -1193,7 +1193,7 @@ namespace Twitter.Connector {
                 }
             }
 
-            ColumnSource ret = new ColumnSource(sysSchemasColumns.o(typeof(EvdeFen.Sql.ColumnInfo)));
+            ColumnSource ret = new ColumnSource(sysSchemasColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
             return ret;
         }
 
@@ -1224,12 +1224,12 @@ namespace Twitter.Connector {
                     // matching index.
                     tablesViewsColumnIndex = new ItemBag();
                     for (int i = 0; i < count; i++) {
-                        tablesViewsColumnIndex.Add(sysTablesViewsColumns.DH(i).GetColumnName().ToLower(), i);
+                        tablesViewsColumnIndex.Add(sysTablesViewsColumns.Get(i).GetColumnName().ToLower(), i);
                     }
                 }
             }
 
-            ColumnSource ret = new ColumnSource(sysTablesViewsColumns.o(typeof(EvdeFen.Sql.ColumnInfo)));
+            ColumnSource ret = new ColumnSource(sysTablesViewsColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
             return ret;
         }
 
@@ -1254,7 +1254,7 @@ namespace Twitter.Connector {
                 }
             }
 
-            ColumnSource ret = new ColumnSource(sysTablesColumns.o(typeof(EvdeFen.Sql.ColumnInfo)));
+            ColumnSource ret = new ColumnSource(sysTablesColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
             return ret;
         }
 
@@ -1280,7 +1280,7 @@ namespace Twitter.Connector {
                 }
             }
 
-            ColumnSource ret = new ColumnSource(sysViewsColumns.o(typeof(EvdeFen.Sql.ColumnInfo)));
+            ColumnSource ret = new ColumnSource(sysViewsColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
             return ret;
         }
 
@@ -1303,7 +1303,7 @@ namespace Twitter.Connector {
                 }
             }
 
-            ColumnSource ret = new ColumnSource(sysInformationColumns.o(typeof(EvdeFen.Sql.ColumnInfo)));
+            ColumnSource ret = new ColumnSource(sysInformationColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
             return ret;
         }
 
@@ -1315,7 +1315,7 @@ namespace Twitter.Connector {
                     AddColumnMetadata(sysTableColumnsColumns, "EvdeFen", "Twitter", "sys_tablecolumns", customTableColumns);
                 }
             }
-            ColumnSource ret = new ColumnSource(sysTableColumnsColumns.o(typeof(EvdeFen.Sql.ColumnInfo)));
+            ColumnSource ret = new ColumnSource(sysTableColumnsColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
             return ret;
         }
 
@@ -1327,7 +1327,7 @@ namespace Twitter.Connector {
                     AddColumnMetadata(sysViewColumnsColumns, "EvdeFen", "Twitter", "sys_viewcolumns", customViewColumns);
                 }
             }
-            ColumnSource ret = new ColumnSource(sysViewColumnsColumns.o(typeof(EvdeFen.Sql.ColumnInfo)));
+            ColumnSource ret = new ColumnSource(sysViewColumnsColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
             return ret;
         }
 
@@ -1383,7 +1383,7 @@ namespace Twitter.Connector {
                 }
             }
 
-            ColumnSource ret = new ColumnSource(sysIdentityColumns.o(typeof(EvdeFen.Sql.ColumnInfo)));
+            ColumnSource ret = new ColumnSource(sysIdentityColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
             return ret;
         }
 
@@ -1406,7 +1406,7 @@ namespace Twitter.Connector {
                 }
             }
 
-            ColumnSource ret = new ColumnSource(sysIndexesColumns.o(typeof(EvdeFen.Sql.ColumnInfo)));
+            ColumnSource ret = new ColumnSource(sysIndexesColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
             return ret;
         }
 
@@ -1424,7 +1424,7 @@ namespace Twitter.Connector {
                 }
             }
 
-            ColumnSource ret = new ColumnSource(sysProceduresColumns.o(typeof(EvdeFen.Sql.ColumnInfo)));
+            ColumnSource ret = new ColumnSource(sysProceduresColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
             return ret;
         }
 
@@ -1452,7 +1452,7 @@ namespace Twitter.Connector {
                 }
             }
 
-            ColumnSource ret = new ColumnSource(sysProcedureParametersColumns.o(typeof(EvdeFen.Sql.ColumnInfo)));
+            ColumnSource ret = new ColumnSource(sysProcedureParametersColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
             return ret;
         }
 
@@ -1477,7 +1477,7 @@ namespace Twitter.Connector {
                 }
             }
 
-            ColumnSource ret = new ColumnSource(sysKeyColumnsColumns.o(typeof(EvdeFen.Sql.ColumnInfo)));
+            ColumnSource ret = new ColumnSource(sysKeyColumnsColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
             return ret;
         }
 
@@ -1504,7 +1504,7 @@ namespace Twitter.Connector {
                 }
             }
 
-            ColumnSource ret = new ColumnSource(sysForeignKeysColumns.o(typeof(EvdeFen.Sql.ColumnInfo)));
+            ColumnSource ret = new ColumnSource(sysForeignKeysColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
             return ret;
         }
 
@@ -1527,7 +1527,7 @@ namespace Twitter.Connector {
                 }
             }
 
-            ColumnSource ret = new ColumnSource(sysConnectionPropsColumns.o(typeof(EvdeFen.Sql.ColumnInfo)));
+            ColumnSource ret = new ColumnSource(sysConnectionPropsColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
             return ret;
         }
 
@@ -1542,7 +1542,7 @@ namespace Twitter.Connector {
                 }
             }
 
-            ColumnSource ret = new ColumnSource(sysSqlInfoColumns.o(typeof(EvdeFen.Sql.ColumnInfo)));
+            ColumnSource ret = new ColumnSource(sysSqlInfoColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
             return ret;
         }
 
@@ -1561,7 +1561,7 @@ namespace Twitter.Connector {
                 }
             }
 
-            ColumnSource ret = new ColumnSource(sysQueryStatsColumns.o(typeof(EvdeFen.Sql.ColumnInfo)));
+            ColumnSource ret = new ColumnSource(sysQueryStatsColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
             return ret;
         }
 
@@ -1584,7 +1584,7 @@ namespace Twitter.Connector {
                 }
             }
 
-            ColumnSource ret = new ColumnSource(sysSyncStatusColumns.o(typeof(EvdeFen.Sql.ColumnInfo)));
+            ColumnSource ret = new ColumnSource(sysSyncStatusColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
             return ret;
         }
 
@@ -1598,7 +1598,7 @@ namespace Twitter.Connector {
                     sysOptionsColumns.Add(ColumnFactory.Column("EvdeFen", "Twitter", "sys_options", "Value", "2000", count++, "string", false, true, null, "", "", "", false, null, false));
                 }
             }
-            ColumnSource ret = new ColumnSource(sysOptionsColumns.o(typeof(EvdeFen.Sql.ColumnInfo)));
+            ColumnSource ret = new ColumnSource(sysOptionsColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
             return ret;
         }
 

@@ -327,10 +327,10 @@ namespace Twitter.Connector
 				VerifyResponse(source, response);
 			}
 			else {
-				flag = StringHelper.IsNullOrEmpty(reader.l().DH(0).LL("errors_message"));
+				flag = StringHelper.IsNullOrEmpty(reader.l().Get(0).LL("errors_message"));
 				
 				if(!flag) {
-				   throw new ConnectorException("500", reader.l().DH(0).LL("errors_message"));
+				   throw new ConnectorException("500", reader.l().Get(0).LL("errors_message"));
 				}
 			}
 		}
