@@ -29,7 +29,7 @@ namespace SshTransport
 		public override void ExecuteCore(MySqlResultSet rs, bool batchMode)
 		{
 			ResolveSql(batchMode);
-			this.resolvedText.eY(EncodeIdentifiers(this.resolvedText.V()));
+			this.resolvedText.eY(EncodeIdentifiers(this.resolvedText.GetText()));
 			base.ExecuteCore(rs, batchMode);
 
 			if (rs.ReadServerStatus() == 0)
@@ -45,7 +45,7 @@ namespace SshTransport
 
 			SqlTextBuilder call = new SqlTextBuilder();
 			ProtocolHelper.EnsureBacktickQuoted(sql);
-			call.ed(sql.V());
+			call.Append(sql.GetText());
 
 			StatementParameter results = null;
 			if (resultParameters.n() > 0)
@@ -59,20 +59,20 @@ namespace SshTransport
 
 			if (results == null)
 			{
-				callText.ed("CALL ");
-				callText.ed(call.V());
-				callText.ed("(");
+				callText.Append("CALL ");
+				callText.Append(call.GetText());
+				callText.Append("(");
 			}
 			else
 			{
-				callText.ed("SET ");
-				callText.ed(results.GetName());
-				callText.ed("=");
-				callText.ed(call.V());
-				callText.ed("(");
+				callText.Append("SET ");
+				callText.Append(results.GetName());
+				callText.Append("=");
+				callText.Append(call.GetText());
+				callText.Append("(");
 
-				selectText.ed("SELECT ");
-				selectText.ed(results.GetName());
+				selectText.Append("SELECT ");
+				selectText.Append(results.GetName());
 			}
 
 			int index = 0;
@@ -85,7 +85,7 @@ namespace SshTransport
 
 				if (index > 0)
 				{
-					callText.ed(", ");
+					callText.Append(", ");
 				}
 
 				if (param.IsOutput())
@@ -93,54 +93,54 @@ namespace SshTransport
 					// An INOUT value is put in its session variable before the call.
 					if (param.GetDirection() == 3)
 					{
-						setText.ed("SET @" + name + "=" + (param.NeedsQuoting() ? "'" + EscapeValue(param.GetValueText()) + "'" : param.GetValueText()) + ";");
+						setText.Append("SET @" + name + "=" + (param.NeedsQuoting() ? "'" + EscapeValue(param.GetValueText()) + "'" : param.GetValueText()) + ";");
 					}
 
-					if (selectText.G() == 0)
+					if (selectText.GetLength() == 0)
 					{
-						selectText.ed("SELECT");
+						selectText.Append("SELECT");
 					}
 					else
 					{
-						selectText.ed(",");
+						selectText.Append(",");
 					}
 
-					selectText.ed(" @");
-					selectText.ed(name);
-					selectText.ed(" AS ");
-					selectText.ed(name);
+					selectText.Append(" @");
+					selectText.Append(name);
+					selectText.Append(" AS ");
+					selectText.Append(name);
 
-					callText.ed("@");
-					callText.ed(name);
+					callText.Append("@");
+					callText.Append(name);
 				}
 				else
 				{
 					string value = param.GetValueText();
 					if (param.NeedsQuoting())
 					{
-						callText.ed("'");
-						callText.ed(EscapeValue(value));
-						callText.ed("'");
+						callText.Append("'");
+						callText.Append(EscapeValue(value));
+						callText.Append("'");
 					}
 					else
 					{
-						callText.ed(value);
+						callText.Append(value);
 					}
 				}
 
 				index++;
 			}
 
-			callText.ed(");");
-			if (selectText.G() > 0)
+			callText.Append(");");
+			if (selectText.GetLength() > 0)
 			{
-				selectText.ed(";");
+				selectText.Append(";");
 			}
 
-			this.resolvedText.S();
-			this.resolvedText.ed(setText.V());
-			this.resolvedText.ed(callText.V());
-			this.resolvedText.ed(selectText.V());
+			this.resolvedText.Clear();
+			this.resolvedText.Append(setText.GetText());
+			this.resolvedText.Append(callText.GetText());
+			this.resolvedText.Append(selectText.GetText());
 		}
 	}
 }

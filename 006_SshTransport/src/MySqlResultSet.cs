@@ -171,9 +171,9 @@ namespace SshTransport
             SqlTextBuilder s = new SqlTextBuilder();
 
             s.eY(LocalizedMessages.FormatMessage("Invalid row packet.", new object[0]));
-            s.ed(CryptoWrapException.GetMessage(ex));
+            s.Append(CryptoWrapException.GetMessage(ex));
 
-            throw new SerializationException("QueryResult", s.V());
+            throw new SerializationException("QueryResult", s.GetText());
           }
         }
 

@@ -23,12 +23,12 @@ namespace SshTransport
 		public void Reset()
 		{
 			logLevel = 0;
-			targetText.S();
+			targetText.Clear();
 		}
 
 		public bool IsLoggingEnabled()
 		{
-			return logLevel > 0 && targetText.G() > 0;
+			return logLevel > 0 && targetText.GetLength() > 0;
 		}
 
 		public int GetLevel()
@@ -53,7 +53,7 @@ namespace SshTransport
 
 		public void LogHexDump(int level, string name, byte[] data, int offset, int length)
 		{
-			if (logLevel >= level && targetText.G() > 0)
+			if (logLevel >= level && targetText.GetLength() > 0)
 			{
 				TextBuffer text = new TextBuffer();
 				text.Ld("\r\n");
@@ -82,7 +82,7 @@ namespace SshTransport
 
 		public void Log(int level, string name, string message)
 		{
-			if (logLevel >= level && targetText.G() > 0)
+			if (logLevel >= level && targetText.GetLength() > 0)
 			{
 				LogMessage(level, name, message, "");
 			}
@@ -121,24 +121,24 @@ namespace SshTransport
 
 		public void LogWithValue(int level, string name, string format, int fcol)
 		{
-			if (logLevel >= level && targetText.G() > 0)
+			if (logLevel >= level && targetText.GetLength() > 0)
 			{
 				SqlTextBuilder text = new SqlTextBuilder();
-				text.eQ(fcol);
-				LogMessage(level, name, format, text.V());
+				text.Append(fcol);
+				LogMessage(level, name, format, text.GetText());
 			}
 		}
 
 		public void LogMessage(int level, string name, string format, string message)
 		{
-			if (logLevel >= level && targetText.G() > 0)
+			if (logLevel >= level && targetText.GetLength() > 0)
 			{
 				SqlTextBuilder text = new SqlTextBuilder();
-				text.ed(name);
-				text.ed(" ");
-				text.ed(format);
-				text.ed(message);
-				WriteEntry(level, text.V());
+				text.Append(name);
+				text.Append(" ");
+				text.Append(format);
+				text.Append(message);
+				WriteEntry(level, text.GetText());
 			}
 		}
 
@@ -148,7 +148,7 @@ namespace SshTransport
 			{
 				if (sink == null)
 				{
-					sink = LogFileSink.P(targetText.V(), logLevel, logTarget);
+					sink = LogFileSink.P(targetText.GetText(), logLevel, logTarget);
 				}
 
 				if (sink != null)

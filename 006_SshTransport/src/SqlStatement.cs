@@ -33,7 +33,7 @@ namespace SshTransport
 			}
 
 			sqlText = sql;
-			resolvedText.S();
+			resolvedText.Clear();
 		}
 
 		public virtual void AddParameter(int kind, int typeId, string name, string nullString)
@@ -63,13 +63,13 @@ namespace SshTransport
 				PacketWriter writer = new PacketWriter();
 				ResolveSql(batchMode);
 
-				resolvedText.eY(EncodeIdentifiers(resolvedText.V()));
+				resolvedText.eY(EncodeIdentifiers(resolvedText.GetText()));
 				if (logger != null)
 				{
-					logger.Log(3, "Resolved SQL", resolvedText.V());
+					logger.Log(3, "Resolved SQL", resolvedText.GetText());
 				}
 
-				ProtocolHelper.WriteQueryCommand(resolvedText.V(), charset, writer);
+				ProtocolHelper.WriteQueryCommand(resolvedText.GetText(), charset, writer);
 
 				byte[] packet = writer.BuildPacket(0);
 
@@ -252,13 +252,13 @@ namespace SshTransport
 							if (token.Equals("WHERE") && !token.WasQuoted)
 							{
 								resolvedText.eY(tokenizer.GetStatementText());
-								resolvedText.ed(" 0=1");
+								resolvedText.Append(" 0=1");
 								return;
 							}
 						}
 
 						resolvedText.eY(sqlText);
-						resolvedText.ed(" WHERE 0=1");
+						resolvedText.Append(" WHERE 0=1");
 						return;
 					}
 				}
@@ -299,28 +299,28 @@ namespace SshTransport
 
 							SqlTextBuilder prefix = new SqlTextBuilder();
 							prefix.eY(tokenizer.GetStatementText());
-							prefix.w(0, (prefix.G() - tokenLength));
+							prefix.KeepRange(0, (prefix.GetLength() - tokenLength));
 							
-							text.ed(prefix.V());
+							text.Append(prefix.GetText());
 
 							string valueText = param.GetValueText();
 							if (valueText != null)
 							{
 								if (param.NeedsQuoting())
 								{
-									text.ed("'");
-									text.ed(EscapeValue(param.GetValueText()));
-									text.ed("' ");
+									text.Append("'");
+									text.Append(EscapeValue(param.GetValueText()));
+									text.Append("' ");
 								}
 								else
 								{
-									text.ed(param.GetValueText());
-									text.ed(" ");
+									text.Append(param.GetValueText());
+									text.Append(" ");
 								}
 							}
 							else
 							{
-								text.ed("NULL ");
+								text.Append("NULL ");
 							}
 
 							tokenizer.MarkStart();
@@ -333,8 +333,8 @@ namespace SshTransport
 					}
 				}
 
-				text.ed(tokenizer.GetStatementText());
-				resolvedText.eY(text.V());
+				text.Append(tokenizer.GetStatementText());
+				resolvedText.eY(text.GetText());
 			}
 			else
 			{

@@ -67,10 +67,10 @@ namespace SshTransport
 					EvdeFen.Sql.QueryParameter parameter = parameters.Get(j);
 					statement.AddParameter(1, FieldType.UNDEFINED, parameter.GetName(), parameter.GetValueAsString());
 				}
-				statement.resolvedText.S();
+				statement.resolvedText.Clear();
 				statement.ResolveSql(false);
 				PacketWriter writer = new PacketWriter();
-				ProtocolHelper.WriteQueryCommand(statement.EncodeIdentifiers(statement.resolvedText.V()), charset, writer);
+				ProtocolHelper.WriteQueryCommand(statement.EncodeIdentifiers(statement.resolvedText.GetText()), charset, writer);
 				batch.l().WriteBytes(writer.BuildPacket(0));
 			}
 			statement.ReadResponses(batch);

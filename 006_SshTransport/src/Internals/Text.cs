@@ -4,9 +4,9 @@ using System.Text;
 namespace SshTransport
 {
 	/// <summary>
-	/// Mutable text of the MySQL layer. SetText/eY replace the text, Append/ed add to it, GetText/V
-	/// read it, Clear/S empty it, GetLength/G measure it; SetBytes/AppendBytes/GetBytes hold raw
-	/// bytes (one char per byte).
+	/// Mutable text of the MySQL layer. SetText/eY replace the text, Append adds to it, GetText
+	/// reads it, Clear empties it, GetLength measures it, KeepRange cuts it; SetBytes/AppendBytes/
+	/// GetBytes hold raw bytes (one char per byte).
 	/// </summary>
 	internal class SqlTextBuilder
 	{
@@ -34,13 +34,9 @@ namespace SshTransport
 		}
 
 		public int eY(string value) { SetText(value); return text.Length; }
-		public void ed(string value) { text.Append(value); }
-		public void eQ(int value) { text.Append(value); }
-		public string V() { return GetText(); }
-		public void S() { Clear(); }
-		public int G() { return text.Length; }
+		public void Append(int value) { text.Append(value); }
 		/// <summary>Keeps length characters from start.</summary>
-		public void w(int start, int length) { SetText(GetText().Substring(start, length)); }
+		public void KeepRange(int start, int length) { SetText(GetText().Substring(start, length)); }
 
 		public override string ToString() { return GetText(); }
 	}
