@@ -50,11 +50,11 @@ namespace SshTransport
 			TextBuffer sb = new TextBuffer();
 			if (GetSqlState() != null)
 			{
-				sb.Ld("[").Ld(GetSqlState()).Ld("] ");
+				sb.Append("[").Append(GetSqlState()).Append("] ");
 			}
 			if (GetMessage() != null)
 			{
-				sb.Ld(GetMessage()).Ld(" (").Ld((object)GetErrorCode()).Ld(")");
+				sb.Append(GetMessage()).Append(" (").Append((object)GetErrorCode()).Append(")");
 			}
 			string result = sb.ToString();
 			return result;

@@ -217,30 +217,30 @@ namespace SshTransport
             }
 
             TextBuffer sb = new TextBuffer("Digest username=\"" + this.uid + "\"");
-            sb.Ld(", realm=\"" + realm + "\"");
+            sb.Append(", realm=\"" + realm + "\"");
 
             if (qop.Length > 0)
-                sb.Ld(", qop=\"" + qop + "\"");
+                sb.Append(", qop=\"" + qop + "\"");
 
-            sb.Ld(", algorithm=\"" + algorithm + "\"");
-            sb.Ld(", uri=\"" + uri + "\"");
-            sb.Ld(", nonce=\"" + nonce + "\"");
+            sb.Append(", algorithm=\"" + algorithm + "\"");
+            sb.Append(", uri=\"" + uri + "\"");
+            sb.Append(", nonce=\"" + nonce + "\"");
 
             // The count is raised before ComputeResponse runs, so the nc sent in the header is the
             // same one hashed into the response; the first header after a challenge sends 1.
             byte[] ncBytes = StringHelper.K(8, StringHelper.T(this.nc = this.nc + 1, 4));
-            sb.Ld(", nc=" + StringHelper.D(ncBytes));
+            sb.Append(", nc=" + StringHelper.D(ncBytes));
 
             String a2 = this.cnonce;
             if (a2.StartsWith("*"))
                 a2 = PathHelpers.SubstringFrom(a2, 1);
-            sb.Ld(", cnonce=\"" + a2 + "\"");
+            sb.Append(", cnonce=\"" + a2 + "\"");
 
-            sb.Ld(", response=\"" + this.ComputeResponse() + "\"");
+            sb.Append(", response=\"" + this.ComputeResponse() + "\"");
 
             // opaque is echoed back only when the server sent one.
             if (this.opaque.Length > 0)
-                sb.Ld(", opaque=\"" + this.opaque + "\"");
+                sb.Append(", opaque=\"" + this.opaque + "\"");
 
             String header = sb.ToString();
 

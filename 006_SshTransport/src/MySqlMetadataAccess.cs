@@ -2514,12 +2514,12 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		{
 			foreach (string op in GetSupportedOperators())
 			{
-				check = operators.K() > 0;
+				check = operators.Length() > 0;
 				if (check)
 				{
-					operators.Ld(", ");
+					operators.Append(", ");
 				}
-				operators.Ld(op);
+				operators.Append(op);
 			}
 		}
 		rows.Add(CreateSqlInfoRow("SUPPORTED_OPERATORS", operators.ToString()));
@@ -2641,9 +2641,9 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 								check = itemIndex > 0;
 								if (check)
 								{
-									buffer.Ld(",");
+									buffer.Append(",");
 								}
-								buffer.Ld(items[itemIndex]);
+								buffer.Append(items[itemIndex]);
 							}
 							rows.Add(CreateOptionRow(System.Enum.GetName(typeof(DbOptions), option), buffer.ToString()));
 						}
@@ -2693,12 +2693,12 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			foreach (string item in items)
 			{
 				string name = item.Trim();
-				bool hasItems = buffer.K() > 0;
+				bool hasItems = buffer.Length() > 0;
 				if (hasItems)
 				{
-					buffer.Ld(",");
+					buffer.Append(",");
 				}
-				buffer.Ld(name.ToUpper());
+				buffer.Append(name.ToUpper());
 			}
 			result = buffer.ToString();
 		}
@@ -2721,12 +2721,12 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			foreach (string item in items)
 			{
 				string name = item.Trim();
-				bool hasItems = buffer.K() > 0;
+				bool hasItems = buffer.Length() > 0;
 				if (hasItems)
 				{
-					buffer.Ld(",");
+					buffer.Append(",");
 				}
-				buffer.Ld(name.ToUpper());
+				buffer.Append(name.ToUpper());
 			}
 			result = buffer.ToString();
 		}
@@ -2749,12 +2749,12 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			foreach (string item in items)
 			{
 				string name = item.Trim();
-				bool hasItems = buffer.K() > 0;
+				bool hasItems = buffer.Length() > 0;
 				if (hasItems)
 				{
-					buffer.Ld(",");
+					buffer.Append(",");
 				}
-				buffer.Ld(name.ToUpper());
+				buffer.Append(name.ToUpper());
 			}
 			result = buffer.ToString();
 		}

@@ -56,7 +56,7 @@ namespace SshTransport
 			if (logLevel >= level && targetText.GetLength() > 0)
 			{
 				TextBuffer text = new TextBuffer();
-				text.Ld("\r\n");
+				text.Append("\r\n");
 				int i = 1;
 				int j = offset;
 				while (j < length)
@@ -64,13 +64,13 @@ namespace SshTransport
 					byte value = data[j];
 					byte msb = (byte)((value >> 4) & 0xF);
 					byte lsb = (byte)((value >> 0) & 0xF);
-					text.Ld(HexDigits[msb]);
-					text.Ld(HexDigits[lsb]);
-					text.Ld(" ");
+					text.Append(HexDigits[msb]);
+					text.Append(HexDigits[lsb]);
+					text.Append(" ");
 
 					if (i % 16 == 0)
 					{
-						text.Ld("\r\n");
+						text.Append("\r\n");
 					}
 
 					j++;

@@ -359,13 +359,13 @@ namespace SshTransport
 					c = _in[i];
 					if (c == '\'')
 					{
-						sb.Ld("'");
+						sb.Append("'");
 					}
 					else if (c == '\\')
 					{
-						sb.Ld("\\");
+						sb.Append("\\");
 					}
-					sb.Ld(c);
+					sb.Append(c);
 				}
 				return sb.ToString();
 			}
@@ -415,16 +415,16 @@ namespace SshTransport
                         SqlToken token = tokenizer.NextToken();
                         if (token.Kind == TokenKind.Identifier && token.Value.IndexOf('`') > -1)
                         {
-                            sb.Ld(PathHelpers.SubstringBetween(_sql, lastTokenEnd, pos));
+                            sb.Append(PathHelpers.SubstringBetween(_sql, lastTokenEnd, pos));
                             string name = token.Value.Replace("`", "``");
-                            sb.Ld(" `").Ld(name).Ld("`");
+                            sb.Append(" `").Append(name).Append("`");
                             lastTokenEnd = tokenizer.CurrentPosition();
                         }
                     }
 
                     if (lastTokenEnd < _sql.Length)
                     {
-                        sb.Ld(PathHelpers.SubstringBetween(_sql, lastTokenEnd, _sql.Length));
+                        sb.Append(PathHelpers.SubstringBetween(_sql, lastTokenEnd, _sql.Length));
                     }
                 }
 

@@ -3880,9 +3880,9 @@ namespace SshTransport
 
 			line = new TextBuffer();
 			ascii = new TextBuffer();
-			line.BC("[SSH] ");
-			line.BC(outgoing ? "Outgoing" : "Incoming");
-			line.BC(" packet type ");
+			line.Append("[SSH] ");
+			line.Append(outgoing ? "Outgoing" : "Incoming");
+			line.Append(" packet type ");
 			start = outgoing ? 5 : 0;
 			data = packet.S();
 			length = packet.n() - start;
@@ -3893,7 +3893,7 @@ namespace SshTransport
 				// USERAUTH_REQUEST may contain a password
 				data = this.MaskPassword(data, start);
 			}
-			line.BC("(" + data[start] + ")");
+			line.Append("(" + data[start] + ")");
 			name = "Unknown";
 
 			switch (data[start])
@@ -4010,8 +4010,8 @@ namespace SshTransport
 					name = "SSH_MSG_CHANNEL_FAILURE";
 					break;
 			}
-			line.BC(name);
-			line.BC(".");
+			line.Append(name);
+			line.Append(".");
 
 			if (logPacketBytes)
 			{
@@ -4019,15 +4019,15 @@ namespace SshTransport
 				int index = 0;
 				while (index < paddedLength)
 				{
-					line.BC("\r\n");
-					line.BC(ByteUtil.A((long) index, 4, true));
-					line.BC("  ");
-					ascii.S(0);
+					line.Append("\r\n");
+					line.Append(ByteUtil.A((long) index, 4, true));
+					line.Append("  ");
+					ascii.SetLength(0);
 					for (int column = 0; column < 16; column++, index++)
 					{
 						if (index < length)
 						{
-							line.BC(ByteUtil.A((long) data[start + index], 1, true));
+							line.Append(ByteUtil.A((long) data[start + index], 1, true));
 							if (data[start + index] >= 32 && data[start + index] <= 126)
 							{
 								printable = (char) data[start + index];
@@ -4039,17 +4039,17 @@ namespace SshTransport
 						}
 						else
 						{
-							line.BC("  ");
+							line.Append("  ");
 							printable = ' ';
 						}
-						line.BC(' ');
-						ascii.BC(printable);
+						line.Append(' ');
+						ascii.Append(printable);
 					}
-					line.BC("  ").BC(ascii.r());
+					line.Append("  ").Append(ascii.ToString());
 				}
 			}
 
-			Log(line.r());
+			Log(line.ToString());
 		}
 
 		/// <summary>
@@ -4089,14 +4089,14 @@ namespace SshTransport
 				int column = 0;
 				while (column < 16 && index < data.Length)
 				{
-					text.BC(ByteUtil.A((long) data[index], 1, true));
-					text.BC(" ");
+					text.Append(ByteUtil.A((long) data[index], 1, true));
+					text.Append(" ");
 					column++;
 					index++;
 				}
-				text.BC("\r\n");
+				text.Append("\r\n");
 			}
-			string retVal = text.r();
+			string retVal = text.ToString();
 			return retVal;
 		}
 

@@ -59,7 +59,7 @@ namespace SshTransport
 				if (c == '%' || c == '_') return true;
 				text.Append(c);
 			}
-			if (buffer != null) { buffer.S(0); buffer.Ld(text.ToString()); }
+			if (buffer != null) { buffer.SetLength(0); buffer.Append(text.ToString()); }
 			return false;
 		}
 

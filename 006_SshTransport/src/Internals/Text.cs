@@ -42,7 +42,7 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// String builder of the part; Ld appends and returns the buffer.
+	/// String builder of the part; Append appends and returns the buffer.
 	/// </summary>
 	internal class TextBuffer
 	{
@@ -51,14 +51,11 @@ namespace SshTransport
 		public TextBuffer() { }
 		public TextBuffer(string value) { builder.Append(value); }
 
-		public TextBuffer Ld(string value) { builder.Append(value); return this; }
-		public TextBuffer Ld(char value) { builder.Append(value); return this; }
-		public TextBuffer Ld(object value) { builder.Append(value); return this; }
-		public TextBuffer BC(string value) { builder.Append(value); return this; }
-		public TextBuffer BC(char value) { builder.Append(value); return this; }
-		public void S(int length) { builder.Length = length; }
-		public int K() { return builder.Length; }
-		public string r() { return builder.ToString(); }
+		public TextBuffer Append(string value) { builder.Append(value); return this; }
+		public TextBuffer Append(char value) { builder.Append(value); return this; }
+		public TextBuffer Append(object value) { builder.Append(value); return this; }
+		public void SetLength(int length) { builder.Length = length; }
+		public int Length() { return builder.Length; }
 		public override string ToString() { return builder.ToString(); }
 	}
 
