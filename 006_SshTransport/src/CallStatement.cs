@@ -48,9 +48,9 @@ namespace SshTransport
 			call.Append(sql.GetText());
 
 			StatementParameter results = null;
-			if (resultParameters.n() > 0)
+			if (resultParameters.GetCount() > 0)
 			{
-				results = resultParameters.V(0);
+				results = resultParameters.GetAt(0);
 			}
 
 			SqlTextBuilder setText = new SqlTextBuilder();

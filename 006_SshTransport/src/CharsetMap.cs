@@ -35,7 +35,7 @@ namespace SshTransport {
  /// Resets only this instance's state; the static charset table is shared by every instance and
  /// filled once, while it is still empty, so later calls and Reset reuse it unchanged.
  /// </summary>
- internal void LoadDefaults(){  messenger=null;   serverCapabilities=0; clientCapabilities=0; timeZoneAliases.Clear(); lock(syncRoot){ if (charsets.n()==0){
+ internal void LoadDefaults(){  messenger=null;   serverCapabilities=0; clientCapabilities=0; timeZoneAliases.Clear(); lock(syncRoot){ if (charsets.GetCount()==0){
 // Arguments are the server name, the .NET encoding name, the code page and a per-character byte
 // count. In the multi-byte rows that count is the longest sequence the set can use, for example 3
 // for utf8 and 4 for utf8mb4.
@@ -199,7 +199,7 @@ return a;
     /// Returns the first entry, in registration order, for which IsCharset is true, or null when
     /// none matches. A name registered twice therefore always resolves to the earlier entry.
     /// </summary>
-    private CharsetSettings FindCharset(string a) { lock(syncRoot){ for (int g=0; g<charsets.n(); g++) { CharsetSettings l = charsets.V(g); if (l.IsCharset(a)) { return l; } } return null; }}
+    private CharsetSettings FindCharset(string a) { lock(syncRoot){ for (int g=0; g<charsets.GetCount(); g++) { CharsetSettings l = charsets.GetAt(g); if (l.IsCharset(a)) { return l; } } return null; }}
 
     /// <summary>
     /// Flat array of pairs: each even index holds a name and the next odd index holds the zone it

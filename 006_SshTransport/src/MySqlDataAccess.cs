@@ -1076,7 +1076,7 @@ namespace SshTransport
 					// The server's parameter list and the supplied values must have the same
 					// count. A null on either side counts as zero, so a procedure with no
 					// parameters accepts a null collection.
-					int parameterCount = (parameterInfos == null ? 0 : parameterInfos.n());
+					int parameterCount = (parameterInfos == null ? 0 : parameterInfos.GetCount());
 					int statementParamCount = (parameters == null ? 0 : parameters.Size());
 					if (parameterCount != statementParamCount)
 					{
@@ -1094,7 +1094,7 @@ namespace SshTransport
 					SqlTable procedureTable = this.GetCallStatementSqlTable(sql);
 					QueryContext ms = new QueryContext(procedureTable.GetFullName('`'), 4, this.connection);
 					ObjectList<StatementParameter> parameterInfos = this.connection.GetProcedureParameters(procedureTable, "PROCEDURE");
-					int parameterCount = (parameterInfos == null ? 0 : parameterInfos.n());
+					int parameterCount = (parameterInfos == null ? 0 : parameterInfos.GetCount());
 					int statementParamCount = (parameters == null ? 0 : parameters.Size());
 					if (parameterCount != statementParamCount)
 					{
@@ -1515,7 +1515,7 @@ namespace SshTransport
 		{
 			if (parameters != null)
 			{
-				int count = (callableStatementParameters == null) ? 0 : callableStatementParameters.n();
+				int count = (callableStatementParameters == null) ? 0 : callableStatementParameters.GetCount();
 				MultiValueMap<String, int> paramName2Index = new MultiValueMap<String, int>();
 				// The name-to-index map is built from the caller's values by position, using the
 				// server-reported parameter count as the bound. The count check in ExecuteQuery
@@ -1529,7 +1529,7 @@ namespace SshTransport
 				int index;
 				for (index = 0 ; index < count ; index++)
 				{
-					StatementParameter info = callableStatementParameters.V(index);
+					StatementParameter info = callableStatementParameters.GetAt(index);
 					// Direction 2 is treated as output here; only the name is registered and no
 					// value is bound.
 					if (info.GetDirection() == 2)

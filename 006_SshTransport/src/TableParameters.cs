@@ -11,9 +11,9 @@ namespace SshTransport
 		{
 			if (_params != null)
 			{
-				for (int i = 0; i < _params.n(); i++)
+				for (int i = 0; i < _params.GetCount(); i++)
 				{
-					parameters.Add(_params.V(i));
+					parameters.Add(_params.GetAt(i));
 				}
 			}
 

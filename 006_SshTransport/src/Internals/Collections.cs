@@ -4,13 +4,11 @@ using System.Collections.Generic;
 namespace SshTransport
 {
 	/// <summary>
-	/// List of the part's objects; n/GetCount give the count, V/GetAt the item at an index.
+	/// List of the part's objects; GetCount gives the count, GetAt the item at an index.
 	/// </summary>
 	internal class ObjectList<T> : List<T>
 	{
-		public int n() { return Count; }
 		public int GetCount() { return Count; }
-		public T V(int index) { return this[index]; }
 		public T GetAt(int index) { return this[index]; }
 	}
 
