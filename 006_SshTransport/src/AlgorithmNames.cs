@@ -290,7 +290,7 @@ namespace SshTransport
                         skip = !ByteUtil.EqualsIgnoreCase(name, supported[candidate]);
                         if (!skip)
                         {
-                            accepted.E(supported[candidate]);
+                            accepted.Add(supported[candidate]);
                             break;
                         }
                     }
@@ -301,17 +301,17 @@ namespace SshTransport
                 skip = !ByteUtil.EqualsIgnoreCase("none", supported[0]);
                 if (!skip && "compression".Equals(kind))
                 {
-                    accepted.E("none");
+                    accepted.Add("none");
                 }
                 else if (!skip)
                 {
                     for (System.Int32 candidate = 1; candidate < supported.Length; candidate++)
                     {
-                        accepted.E(supported[candidate]);
+                        accepted.Add(supported[candidate]);
                     }
                 }
             }
-            skip = !(accepted.U() == 0);
+            skip = !(accepted.GetCount() == 0);
             if (!skip)
             {
                 System.String message = "There were no known " + kind + " algorithms in algorithm list \"" + ByteUtil.Join(requested, ",") + "\". Please use one of the following algorithms: \"" + ByteUtil.Join(supported, ",") + "\".";

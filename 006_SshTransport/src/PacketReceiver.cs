@@ -78,7 +78,7 @@ namespace SshTransport
 			Monitor.Enter(syncObject = this.syncRoot);
 			try
 			{
-				result = (this.packets != null && this.packets.U() > 0);
+				result = (this.packets != null && this.packets.GetCount() > 0);
 			}
 			finally
 			{
@@ -100,7 +100,7 @@ namespace SshTransport
 				{
 					this.paused = false;
 				}
-				else if (this.packets == null || this.packets.U() == 0)
+				else if (this.packets == null || this.packets.GetCount() == 0)
 				{
 					SecurityHelpers.Wait(this.syncRoot, this.timeout);
 				}
@@ -293,9 +293,9 @@ namespace SshTransport
 				bool flag = this.packets != null;
 				if (flag)
 				{
-					for (int i = 0; i < this.packets.U(); i++)
+					for (int i = 0; i < this.packets.GetCount(); i++)
 					{
-						target.Enqueue(this.packets.Jh(i));
+						target.Enqueue(this.packets.GetAt(i));
 					}
 					this.packets.Clear();
 				}

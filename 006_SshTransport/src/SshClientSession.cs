@@ -160,9 +160,9 @@ namespace SshTransport {
 					list.Add(algorithms[i]);
 				}
 			}
-			algorithms=new string[list.U()];
-			for(int i=0;i<list.U();i++) {
-				algorithms[i]=(string)list.y(i);
+			algorithms=new string[list.GetCount()];
+			for(int i=0;i<list.GetCount();i++) {
+				algorithms[i]=(string)list.GetAt(i);
 			}
 			SetHostKeyList(algorithms);
 		}

@@ -601,11 +601,11 @@ namespace SshTransport
 					}
 
 					// close the channels marked as idle
-					for (int index = 0; index < idleChannels.U(); index++)
+					for (int index = 0; index < idleChannels.GetCount(); index++)
 					{
 						try
 						{
-							this.CloseChannel((SshSessionChannel) idleChannels.y(index));
+							this.CloseChannel((SshSessionChannel) idleChannels.GetAt(index));
 						}
 						catch (SshException error)
 						{
@@ -1239,7 +1239,7 @@ namespace SshTransport
 			System.Threading.Monitor.Enter(monitor = dnx);
 			try
 			{
-				while (pendingPackets.U() == 0)
+				while (pendingPackets.GetCount() == 0)
 				{
 					this.Ln();
 					if (!to())
@@ -1250,11 +1250,11 @@ namespace SshTransport
 				}
 				try
 				{
-					retVal = (SshPacket) pendingPackets.w(0);
+					retVal = (SshPacket) pendingPackets.GetAt(0);
 				}
 				finally
 				{
-					pendingPackets.V(0);
+					pendingPackets.RemoveAt(0);
 				}
 			}
 			finally
@@ -3498,11 +3498,11 @@ namespace SshTransport
 			System.Threading.Monitor.Enter(monitor = dnx);
 			try
 			{
-				while (pendingPackets.U() > 0)
+				while (pendingPackets.GetCount() > 0)
 				{
 					try
 					{
-						packet = (SshPacket) pendingPackets.w(0);
+						packet = (SshPacket) pendingPackets.GetAt(0);
 						if (!ProcessMessage(packet))
 						{
 							return;
@@ -3510,7 +3510,7 @@ namespace SshTransport
 					}
 					finally
 					{
-						pendingPackets.V(0);
+						pendingPackets.RemoveAt(0);
 					}
 				}
 			}
@@ -3765,7 +3765,7 @@ namespace SshTransport
 
 						if (!ProcessMessage(packet))
 						{
-							pendingPackets.E(packet);
+							pendingPackets.Add(packet);
 						}
 						CollectionUtil.PulseAll(dnx);
 

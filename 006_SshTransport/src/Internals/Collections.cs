@@ -13,12 +13,12 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// Ordered list used as a queue of packets; U gives the count, Jh the item at an index.
+	/// Ordered list used as a queue of packets; GetCount gives the count, GetAt the item at an index.
 	/// </summary>
 	internal class PacketQueue<T> : List<T>
 	{
-		public int U() { return Count; }
-		public T Jh(int index) { return this[index]; }
+		public int GetCount() { return Count; }
+		public T GetAt(int index) { return this[index]; }
 	}
 
 	/// <summary>

@@ -185,14 +185,10 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// Untyped list: E adds, U counts, y and w read at an index, V removes at an index.
+	/// Untyped list: Add adds, GetCount counts, GetAt reads at an index, RemoveAt removes at an index.
 	/// </summary>
 	internal class PacketQueue : PacketQueue<object>
 	{
-		public void E(object value) { Add(value); }
-		public object y(int index) { return this[index]; }
-		public object w(int index) { return this[index]; }
-		public void V(int index) { RemoveAt(index); }
 		public Array ToArray(Type type)
 		{
 			Array result = Array.CreateInstance(type, Count);
