@@ -77,9 +77,9 @@ namespace SshTransport
 
 			int index = 0;
 
-			while (index < parameters.U())
+			while (index < parameters.GetCount())
 			{
-				StatementParameter param = parameters.Jh(index);
+				StatementParameter param = parameters.GetAt(index);
 
 				string name = param.GetName();
 

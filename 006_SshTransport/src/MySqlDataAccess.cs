@@ -212,7 +212,7 @@ namespace SshTransport
 					catalogInfo.Add(new SchemaInfo(null, e.GetCatalogName(), null));
 				}
 
-				return catalogInfo.T(typeof(SchemaInfo));
+				return catalogInfo.ToArray(typeof(SchemaInfo));
 			}
 			else
 			{
@@ -279,7 +279,7 @@ namespace SshTransport
 					tableInfo.Add(tInfo);			
 				}
 
-				return tableInfo.T(typeof(TableInfo));
+				return tableInfo.ToArray(typeof(TableInfo));
 			}
 			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 		}
@@ -339,7 +339,7 @@ namespace SshTransport
 					tableInfo.Add(tInfo);			
 				}
 
-				return tableInfo.T(typeof(TableInfo));
+				return tableInfo.ToArray(typeof(TableInfo));
 			}
 			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 		}
@@ -643,7 +643,7 @@ namespace SshTransport
 										tmp);
 				columnInfo.Add(cInfo);
 			    }  
-				return columnInfo.T(typeof(ColumnInfo));
+				return columnInfo.ToArray(typeof(ColumnInfo));
 			}
 	        catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 			finally
@@ -755,7 +755,7 @@ namespace SshTransport
 				if (dr != null) {dr.Close();}
 			}
 
-			return indexInfo.r();
+			return indexInfo.ToArray();
 		}
 
 		/// <summary>
@@ -817,7 +817,7 @@ namespace SshTransport
 					spInfo.Add(sInfo);				   
 				}
 
-				return spInfo.T(typeof(SpInfo));
+				return spInfo.ToArray(typeof(SpInfo));
 			}				
 			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 		}
@@ -914,7 +914,7 @@ namespace SshTransport
 					}
 				}
 
-				return paramInfo.T(typeof(SpParameterInfo));
+				return paramInfo.ToArray(typeof(SpParameterInfo));
 			}
 			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 		}
@@ -1197,7 +1197,7 @@ namespace SshTransport
 			// Consecutive additions with identical SQL text reuse the last entry, so one prepared
 			// statement carries several parameter sets. The same SQL separated by a different
 			// statement gets a new entry.
-			ResponseReader record = (this.batchEntries.U() > 0) ? this.batchEntries.Jh(this.batchEntries.U() - 1) : null;
+			ResponseReader record = (this.batchEntries.GetCount() > 0) ? this.batchEntries.GetAt(this.batchEntries.GetCount() - 1) : null;
 			SqlParser lastParser = (record == null) ? null : record.A();
 
 			if (lastParser == null || !SecurityHelpers.MatchesWildcard(lastParser.GetOriginal(), parser.GetOriginal()))
@@ -1266,9 +1266,9 @@ namespace SshTransport
 			// produce 5 counts, with indices 2..4 belonging to the second entry.
 			int[] result = new int[this.batchCount];
 			ResponseReader record;
-			for (int batchIndex = 0 ; batchIndex < this.batchEntries.U() ; batchIndex++)
+			for (int batchIndex = 0 ; batchIndex < this.batchEntries.GetCount() ; batchIndex++)
 			{
-				record = this.batchEntries.Jh(batchIndex);
+				record = this.batchEntries.GetAt(batchIndex);
 				for (int i = 0 ; i < record.O() ; i++)
 				{
 					result[idx + i] = record.P(i);
@@ -1295,13 +1295,13 @@ namespace SshTransport
 				// A flat index is mapped to an entry by subtracting each entry's size. For
 				// example, index 3 with entry sizes 2 and 3 gives entry 1, local index 1.
 				int num = index;
-				while (i < this.batchEntries.U())
+				while (i < this.batchEntries.GetCount())
 				{
-					if (num < this.batchEntries.Jh(i).O())
+					if (num < this.batchEntries.GetAt(i).O())
 					{
-						return this.batchEntries.Jh(i).P(num);
+						return this.batchEntries.GetAt(i).P(num);
 					}
-					num -= this.batchEntries.Jh(i).O();
+					num -= this.batchEntries.GetAt(i).O();
 					i++;
 				}
 			}
@@ -1325,13 +1325,13 @@ namespace SshTransport
 			{
 				int i = 0;
 				int item = index;
-				while (i < this.batchEntries.U())
+				while (i < this.batchEntries.GetCount())
 				{
-					if (item < this.batchEntries.Jh(i).O())
+					if (item < this.batchEntries.GetAt(i).O())
 					{
-						return this.batchEntries.Jh(i).l(item);
+						return this.batchEntries.GetAt(i).l(item);
 					}
-					item -= this.batchEntries.Jh(i).O();
+					item -= this.batchEntries.GetAt(i).O();
 					i++;
 				}
 			}
@@ -1378,7 +1378,7 @@ namespace SshTransport
 					catalogNames.Add(d);		
 				}
 		
-				return CatalogInfo.Build(catalogNames.T(typeof(String)));
+				return CatalogInfo.Build(catalogNames.ToArray(typeof(String)));
 			} 
 			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 		}

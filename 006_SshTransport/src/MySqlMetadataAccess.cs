@@ -567,12 +567,12 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 																			}
 																		}
 																	}
-																	for (int index = 0; index < propertyNames.U(); index++)
+																	for (int index = 0; index < propertyNames.GetCount(); index++)
 																	{
 																		// The name is lower-cased before the prefix test, so
 																		// the test ignores case. The lower-cased name is
 																		// also the one shown and looked up.
-																		string propertyName = propertyNames.Jh(index).ToLower();
+																		string propertyName = propertyNames.GetAt(index).ToLower();
 																		check = propertyName.StartsWith("_persist_");
 																		if (check)
 																		{
@@ -600,7 +600,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 																			row.Add("True");
 																			row.Add("True");
 																			row.Add(propertyName);
-																			properties.P(row.r(), ConnectionPropertyList.u);
+																			properties.P(row.ToArray(), ConnectionPropertyList.u);
 																		}
 																	}
 																	properties.U();
@@ -696,7 +696,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				row.SetValue("CatalogName", catalog.GetCatalogName());
 				check = customColumns != null;
 				if (check) {
-					RowCursor<ColumnOverride> cursor = customColumns.i();
+					RowCursor<ColumnOverride> cursor = customColumns.GetCursor();
 					try {
 						while (cursor.MoveNext()) {
 							ColumnOverride custom = cursor.get_Current();
@@ -808,7 +808,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			check = customColumns != null;
 			if (check)
 			{
-				RowCursor<ColumnOverride> cursor = customColumns.i();
+				RowCursor<ColumnOverride> cursor = customColumns.GetCursor();
 				try
 				{
 					while (cursor.MoveNext())
@@ -882,7 +882,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			check = results != null;
 			if (check)
 			{
-				RowCursor<MetadataRow> cursor = results.i();
+				RowCursor<MetadataRow> cursor = results.GetCursor();
 				try
 				{
 					while (cursor.MoveNext())
@@ -1079,7 +1079,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			check = customColumns != null;
 			if (check)
 			{
-				RowCursor<ColumnOverride> cursor = customColumns.i();
+				RowCursor<ColumnOverride> cursor = customColumns.GetCursor();
 				try
 				{
 					while (cursor.MoveNext())
@@ -1160,7 +1160,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			check = customTables != null;
 			if (check)
 			{
-				RowCursor<ColumnOverride> cursor = customTables.i();
+				RowCursor<ColumnOverride> cursor = customTables.GetCursor();
 				try
 				{
 					while (cursor.MoveNext())
@@ -1189,7 +1189,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			check = customViews != null;
 			if (check)
 			{
-				RowCursor<ColumnOverride> cursor = customViews.i();
+				RowCursor<ColumnOverride> cursor = customViews.GetCursor();
 				try
 				{
 					while (cursor.MoveNext())
@@ -1401,7 +1401,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			check = customColumns != null;
 			if (check)
 			{
-				RowCursor<ColumnOverride> cursor = customColumns.i();
+				RowCursor<ColumnOverride> cursor = customColumns.GetCursor();
 				try
 				{
 					while (cursor.MoveNext())
@@ -1473,7 +1473,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			{
 				// Primary key rows come first and foreign key rows follow, in one list.
 				ParameterCollection<MetadataRow> keys = this.GetPrimaryKeys(catalog, schema, tableName);
-				keys.K((ICollection<MetadataRow>)this.GetForeignKeys(catalog, schema, tableName, columnName, 5, includePseudoColumns, customColumns));
+				keys.AddRange((ICollection<MetadataRow>)this.GetForeignKeys(catalog, schema, tableName, columnName, 5, includePseudoColumns, customColumns));
 				result = keys;
 			}
 		}
@@ -1698,7 +1698,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				isMissing = customCatalogs != null;
 				if (isMissing)
 				{
-					RowCursor<ColumnOverride> cursor = customCatalogs.i();
+					RowCursor<ColumnOverride> cursor = customCatalogs.GetCursor();
 					try
 					{
 						while (cursor.MoveNext())
@@ -1719,7 +1719,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			}
 		}
 		// Each call wraps the shared definitions in a new ColumnInfoSet.
-		ColumnInfoSet result = new ColumnInfoSet(catalogsColumns.T(typeof(ColumnInfo)));
+		ColumnInfoSet result = new ColumnInfoSet(catalogsColumns.ToArray(typeof(ColumnInfo)));
 		return result;
 	}
 
@@ -1737,7 +1737,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				schemasColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_schemas", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 			}
 		}
-		ColumnInfoSet result = new ColumnInfoSet(schemasColumns.T(typeof(ColumnInfo)));
+		ColumnInfoSet result = new ColumnInfoSet(schemasColumns.ToArray(typeof(ColumnInfo)));
 		return result;
 	}
 
@@ -1764,7 +1764,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				isMissing = customTablesViews != null;
 				if (isMissing)
 				{
-					RowCursor<ColumnOverride> cursor = customTablesViews.i();
+					RowCursor<ColumnOverride> cursor = customTablesViews.GetCursor();
 					try
 					{
 						while (cursor.MoveNext())
@@ -1788,11 +1788,11 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				tablesViewsColumnIndex = new NameMap();
 				for (int index = 0; index < ordinal; index++)
 				{
-					tablesViewsColumnIndex.w(tablesViewsColumns.Jh(index).GetColumnName().ToLower(), (object)index);
+					tablesViewsColumnIndex.w(tablesViewsColumns.GetAt(index).GetColumnName().ToLower(), (object)index);
 				}
 			}
 		}
-		ColumnInfoSet result = new ColumnInfoSet(tablesViewsColumns.T(typeof(ColumnInfo)));
+		ColumnInfoSet result = new ColumnInfoSet(tablesViewsColumns.ToArray(typeof(ColumnInfo)));
 		return result;
 	}
 
@@ -1815,7 +1815,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				isMissing = customTables != null;
 				if (isMissing)
 				{
-					RowCursor<ColumnOverride> cursor = customTables.i();
+					RowCursor<ColumnOverride> cursor = customTables.GetCursor();
 					try
 					{
 						while (cursor.MoveNext())
@@ -1835,7 +1835,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				}
 			}
 		}
-		ColumnInfoSet result = new ColumnInfoSet(tablesColumns.T(typeof(ColumnInfo)));
+		ColumnInfoSet result = new ColumnInfoSet(tablesColumns.ToArray(typeof(ColumnInfo)));
 		return result;
 	}
 
@@ -1859,7 +1859,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				isMissing = customViews != null;
 				if (isMissing)
 				{
-					RowCursor<ColumnOverride> cursor = customViews.i();
+					RowCursor<ColumnOverride> cursor = customViews.GetCursor();
 					try
 					{
 						while (cursor.MoveNext())
@@ -1879,7 +1879,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				}
 			}
 		}
-		ColumnInfoSet result = new ColumnInfoSet(viewsColumns.T(typeof(ColumnInfo)));
+		ColumnInfoSet result = new ColumnInfoSet(viewsColumns.ToArray(typeof(ColumnInfo)));
 		return result;
 	}
 
@@ -1905,7 +1905,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				informationColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_information", "DataSyncCategory", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 			}
 		}
-		ColumnInfoSet result = new ColumnInfoSet(informationColumns.T(typeof(ColumnInfo)));
+		ColumnInfoSet result = new ColumnInfoSet(informationColumns.ToArray(typeof(ColumnInfo)));
 		return result;
 	}
 
@@ -1922,7 +1922,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				AddColumnsMetadata(tableColumnsColumns, "EvdeFen", "MySQL", "sys_tablecolumns", customTableColumns);
 			}
 		}
-		ColumnInfoSet result = new ColumnInfoSet(tableColumnsColumns.T(typeof(ColumnInfo)));
+		ColumnInfoSet result = new ColumnInfoSet(tableColumnsColumns.ToArray(typeof(ColumnInfo)));
 		return result;
 	}
 
@@ -1939,7 +1939,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				AddColumnsMetadata(viewColumnsColumns, "EvdeFen", "MySQL", "sys_viewcolumns", customViewColumns);
 			}
 		}
-		ColumnInfoSet result = new ColumnInfoSet(viewColumnsColumns.T(typeof(ColumnInfo)));
+		ColumnInfoSet result = new ColumnInfoSet(viewColumnsColumns.ToArray(typeof(ColumnInfo)));
 		return result;
 	}
 
@@ -1972,7 +1972,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		bool check = customColumns != null;
 		if (check)
 		{
-			RowCursor<ColumnOverride> cursor = customColumns.i();
+			RowCursor<ColumnOverride> cursor = customColumns.GetCursor();
 			try
 			{
 				while (cursor.MoveNext())
@@ -2008,7 +2008,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				identityColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_identity", "Message", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 			}
 		}
-		ColumnInfoSet result = new ColumnInfoSet(identityColumns.T(typeof(ColumnInfo)));
+		ColumnInfoSet result = new ColumnInfoSet(identityColumns.ToArray(typeof(ColumnInfo)));
 		return result;
 	}
 
@@ -2034,7 +2034,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				indexesColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_indexes", "Ordinal_Position", "12", ordinal++, "short", false, true, null, "", "", "", false, null, false));
 			}
 		}
-		ColumnInfoSet result = new ColumnInfoSet(indexesColumns.T(typeof(ColumnInfo)));
+		ColumnInfoSet result = new ColumnInfoSet(indexesColumns.ToArray(typeof(ColumnInfo)));
 		return result;
 	}
 
@@ -2055,7 +2055,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				proceduresColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedures", "ProcedureType", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 			}
 		}
-		ColumnInfoSet result = new ColumnInfoSet(proceduresColumns.T(typeof(ColumnInfo)));
+		ColumnInfoSet result = new ColumnInfoSet(proceduresColumns.ToArray(typeof(ColumnInfo)));
 		return result;
 	}
 
@@ -2086,7 +2086,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				procedureParametersColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_procedureparameters", "Ordinal", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
 			}
 		}
-		ColumnInfoSet result = new ColumnInfoSet(procedureParametersColumns.T(typeof(ColumnInfo)));
+		ColumnInfoSet result = new ColumnInfoSet(procedureParametersColumns.ToArray(typeof(ColumnInfo)));
 		return result;
 	}
 
@@ -2114,7 +2114,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				keyColumnsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "ReferencedColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 			}
 		}
-		ColumnInfoSet result = new ColumnInfoSet(keyColumnsColumns.T(typeof(ColumnInfo)));
+		ColumnInfoSet result = new ColumnInfoSet(keyColumnsColumns.ToArray(typeof(ColumnInfo)));
 		return result;
 	}
 
@@ -2142,7 +2142,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				foreignKeysColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_keycolumns", "ReferencedColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 			}
 		}
-		ColumnInfoSet result = new ColumnInfoSet(foreignKeysColumns.T(typeof(ColumnInfo)));
+		ColumnInfoSet result = new ColumnInfoSet(foreignKeysColumns.ToArray(typeof(ColumnInfo)));
 		return result;
 	}
 
@@ -2168,7 +2168,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				connectionPropsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_connection_props", "IsSensitive", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 			}
 		}
-		ColumnInfoSet result = new ColumnInfoSet(connectionPropsColumns.T(typeof(ColumnInfo)));
+		ColumnInfoSet result = new ColumnInfoSet(connectionPropsColumns.ToArray(typeof(ColumnInfo)));
 		return result;
 	}
 
@@ -2186,7 +2186,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				sqlInfoColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_sqlinfo", "VALUE", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 			}
 		}
-		ColumnInfoSet result = new ColumnInfoSet(sqlInfoColumns.T(typeof(ColumnInfo)));
+		ColumnInfoSet result = new ColumnInfoSet(sqlInfoColumns.ToArray(typeof(ColumnInfo)));
 		return result;
 	}
 
@@ -2208,7 +2208,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				queryStatsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_querystats", "AffectedRows", "255", ordinal++, "long", false, false, null, "", "", "", false, null, false));
 			}
 		}
-		ColumnInfoSet result = new ColumnInfoSet(queryStatsColumns.T(typeof(ColumnInfo)));
+		ColumnInfoSet result = new ColumnInfoSet(queryStatsColumns.ToArray(typeof(ColumnInfo)));
 		return result;
 	}
 
@@ -2234,7 +2234,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				syncStatusColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_syncstatus", "Other", "4000", ordinal++, "string", true, true, null, "", "", "", false, null, false));
 			}
 		}
-		ColumnInfoSet result = new ColumnInfoSet(syncStatusColumns.T(typeof(ColumnInfo)));
+		ColumnInfoSet result = new ColumnInfoSet(syncStatusColumns.ToArray(typeof(ColumnInfo)));
 		return result;
 	}
 
@@ -2252,7 +2252,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				optionsColumns.Add(ColumnDefinitionFactory.Create("EvdeFen", "MySQL", "sys_options", "Value", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 			}
 		}
-		ColumnInfoSet result = new ColumnInfoSet(optionsColumns.T(typeof(ColumnInfo)));
+		ColumnInfoSet result = new ColumnInfoSet(optionsColumns.ToArray(typeof(ColumnInfo)));
 		return result;
 	}
 
@@ -2380,7 +2380,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	private static ParameterCollection<MetadataRow> FilterRows(string columnName, string operatorName, string value, ParameterCollection<MetadataRow> rows)
 	{
 		ParameterCollection<MetadataRow> matches = new ParameterCollection<MetadataRow>();
-		RowCursor<MetadataRow> cursor = rows.i();
+		RowCursor<MetadataRow> cursor = rows.GetCursor();
 		try
 		{
 			while (cursor.MoveNext())
@@ -2842,7 +2842,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 
 		ParameterCollection<ColumnOverride> merged = new ParameterCollection<ColumnOverride>();
 		// Both lists are loaded just above, so neither is null here.
-		RowCursor<ColumnOverride> cursor = customTables.i();
+		RowCursor<ColumnOverride> cursor = customTables.GetCursor();
 		try
 		{
 			while (cursor.MoveNext())
@@ -2860,7 +2860,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			}
 		}
 
-		cursor = customViews.i();
+		cursor = customViews.GetCursor();
 		try
 		{
 			while (cursor.MoveNext())

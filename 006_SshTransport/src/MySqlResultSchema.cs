@@ -37,7 +37,7 @@ namespace SshTransport
         }
       }
 
-      columns = list.T(typeof(ColumnInfo));
+      columns = list.ToArray(typeof(ColumnInfo));
 
       this.databaseName = databaseName;
 

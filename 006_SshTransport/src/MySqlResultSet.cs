@@ -965,7 +965,7 @@ namespace SshTransport
         }
       }
 
-      return list.T(typeof(ColumnMetadata));
+      return list.ToArray(typeof(ColumnMetadata));
     }
 
     private void PrepareRow(byte[] packet)

@@ -268,7 +268,7 @@ namespace SshTransport
 				}
 			}
 
-			if (parameters.U() > 0)
+			if (parameters.GetCount() > 0)
 			{
 				while (!tokenizer.EOF())
 				{
@@ -279,12 +279,12 @@ namespace SshTransport
 						{
 							if (token.Value.Equals("?"))
 							{
-								if (index >= parameters.U())
+								if (index >= parameters.GetCount())
 								{
 									throw LocalizedMessages.CreateException("Resolve", "The input parameter counts do not match.", new object[0]);
 								}
 
-								param = parameters.Jh(index);
+								param = parameters.GetAt(index);
 							}
 							else
 							{
@@ -385,9 +385,9 @@ namespace SshTransport
 					_name = PathHelpers.SubstringFrom(_name, 1);
 				}
 
-				for (i = 0; i < parameters.U(); i++)
+				for (i = 0; i < parameters.GetCount(); i++)
 				{
-					_param = parameters.Jh(i);
+					_param = parameters.GetAt(i);
 					if (PathHelpers.EqualsIgnoreCase(_name, _param.GetName()))
 					{
 						return _param;

@@ -22,16 +22,15 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// Growable typed list; T copies it into an array, U gives the count, Jh the item at an index.
+	/// Growable typed list; ToArray copies it into an array, GetCount gives the count, GetAt the item
+	/// at an index.
 	/// </summary>
 	internal class ParameterCollection<TItem> : List<TItem>
 	{
-		public int U() { return Count; }
-		public TItem Jh(int index) { return this[index]; }
-		public TItem[] T(Type type) { return ToArray(); }
-		public TItem[] r() { return ToArray(); }
-		public void K(ICollection<TItem> items) { AddRange(items); }
-		public RowCursor<TItem> i() { return new RowCursor<TItem>(this); }
+		public int GetCount() { return Count; }
+		public TItem GetAt(int index) { return this[index]; }
+		public TItem[] ToArray(Type type) { return ToArray(); }
+		public RowCursor<TItem> GetCursor() { return new RowCursor<TItem>(this); }
 
 		/// <summary>The connection's property names (the engine's list) as this list.</summary>
 		public static implicit operator ParameterCollection<TItem>(global::ODataProvider.ValueList<TItem> items)
