@@ -112,10 +112,10 @@ AddCharset("win1251ukr","windows-1251",1251,1);
  // Runs on every call, outside the lock, after the shared table is known to be filled. If a lookup
  // found nothing the field would be null, and the encoding getters below fall back for that case.
  resultCharset=FindCharset("latin1");         clientCharset=FindCharset("utf8");
-javaCharsetNames.i();
-dotNetCharsetNames.i();
- codePages.i();
-codePageCharsetNames.i();
+javaCharsetNames.Clear();
+dotNetCharsetNames.Clear();
+ codePages.Clear();
+codePageCharsetNames.Clear();
 }
  internal void SetMessenger(MySqlMessenger a){
 messenger=a;
@@ -146,17 +146,17 @@ return a;
  /// Both lists are appended together, so position i in one always pairs with position i in the
  /// other. Adding a code page twice leaves the later mapping unreachable.
  /// </summary>
- internal void AddCodePageMapping(int a, string g){ codePages.c(a);   codePageCharsetNames.T(g); }
+ internal void AddCodePageMapping(int a, string g){ codePages.Add(a);   codePageCharsetNames.Add(g); }
  /// <summary>
  /// A null first name drops the whole pair, so the two lists never get out of step. A null second
  /// name is stored as it is.
  /// </summary>
- internal void AddJavaCharsetMapping(string a, string g){ if (a!=null){ javaCharsetNames.T(a);  dotNetCharsetNames.T(g); } }
+ internal void AddJavaCharsetMapping(string a, string g){ if (a!=null){ javaCharsetNames.Add(a);  dotNetCharsetNames.Add(g); } }
  /// <summary>
  /// Linear scan of the two parallel lists, so the first mapping added for a code page wins. An
  /// unmapped code page, including 0 or a negative value, yields "latin1" rather than null.
  /// </summary>
- public string GetCharsetNameForCodePage(int a){ for (int g=0; g<codePages.n(); g++){ if (codePages.f(g)==a){ return codePageCharsetNames.K(g); } } return "latin1"; }
+ public string GetCharsetNameForCodePage(int a){ for (int g=0; g<codePages.GetCount(); g++){ if (codePages.GetInt(g)==a){ return codePageCharsetNames.GetString(g); } } return "latin1"; }
  /// <summary>
  /// An unmapped code page ends up at the latin1 entry. The result is still null if the mapped name
  /// has no entry in the charset table.
@@ -174,7 +174,7 @@ return a;
  /// A null name, or one never added, returns null. The index found in the first list is used in the
  /// second, so the two lists must stay aligned.
  /// </summary>
- public string MapJavaToDotNetName(string a){ if (a!=null){ int g=javaCharsetNames.O(a); if (g>(-1)){ return dotNetCharsetNames.K(g); } } return null; }
+ public string MapJavaToDotNetName(string a){ if (a!=null){ int g=javaCharsetNames.IndexOf(a); if (g>(-1)){ return dotNetCharsetNames.GetString(g); } } return null; }
  public void SetSessionTimeZone(string a) { sessionTimeZone=a; }
  public CharsetSettings GetResultCharset() { CharsetSettings a=resultCharset; return a; }
  /// <summary>

@@ -55,18 +55,14 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// Untyped list of ints and strings: c/T add, f/K read as int/string, O finds a string, n counts,
-	/// i clears.
+	/// Untyped list of ints and strings: Add adds, GetInt/GetString read as int/string, IndexOf finds
+	/// a string, GetCount counts, Clear clears.
 	/// </summary>
 	internal class ValueList : List<object>
 	{
-		public void c(int value) { Add(value); }
-		public void T(string value) { Add(value); }
-		public int f(int index) { return (int)this[index]; }
-		public string K(int index) { return (string)this[index]; }
-		public int O(string value) { return IndexOf(value); }
-		public int n() { return Count; }
-		public void i() { Clear(); }
+		public int GetInt(int index) { return (int)this[index]; }
+		public string GetString(int index) { return (string)this[index]; }
+		public int GetCount() { return Count; }
 	}
 
 	/// <summary>
