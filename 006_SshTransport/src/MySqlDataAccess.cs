@@ -1523,7 +1523,7 @@ namespace SshTransport
 				for (int i = 0 ; i < count ; i++)
 				{
 					String name = parameters.Get(i).GetName();
-					paramName2Index.U(name.ToUpper(), i);
+					paramName2Index.Put(name.ToUpper(), i);
 				}
 
 				int index;
@@ -1545,7 +1545,7 @@ namespace SshTransport
 						// unnamed or differently named values bind in declaration order.
 						if (paramName2Index != null && paramName2Index.ContainsKey(paramName.ToUpper()))
 						{
-							spIndex = paramName2Index.H(paramName.ToUpper());
+							spIndex = paramName2Index.Get(paramName.ToUpper());
 						}
 						QueryParameter param = parameters.Get(spIndex);
 						String val = param.GetValueAsString();

@@ -340,7 +340,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			if (check)
 			{
 				// Column sets are keyed by the lower-cased table name.
-				tableColumns.U(statement.GetTableName().ToLower(), new ColumnInfoSet(columns));
+				tableColumns.Put(statement.GetTableName().ToLower(), new ColumnInfoSet(columns));
 			}
 			CriteriaTranslator translator = new CriteriaTranslator((IDataConnection)this.connection);
 			translator.X(parser, tableColumns);

@@ -66,12 +66,12 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// Map from key to value; U puts a value, H reads it (default when the key is missing).
+	/// Map from key to value; Put puts a value, Get reads it (default when the key is missing).
 	/// </summary>
 	internal class MultiValueMap<K, V> : Dictionary<K, V>
 	{
-		public void U(K key, V value) { this[key] = value; }
-		public V H(K key)
+		public void Put(K key, V value) { this[key] = value; }
+		public V Get(K key)
 		{
 			V value;
 			return (key != null && TryGetValue(key, out value)) ? value : default(V);

@@ -486,7 +486,7 @@ namespace SshTransport
 		/// <summary>A column of the table (the only table when none is named); an unknown column is an error.</summary>
 		public ColumnInfo R(string table, string column)
 		{
-			ColumnInfoSet columns = table == null ? null : tables.H(table.ToLower());
+			ColumnInfoSet columns = table == null ? null : tables.Get(table.ToLower());
 			if (columns == null) foreach (ColumnInfoSet c in tables.Values) { columns = c; break; }
 			if (columns == null) return null;
 			int index = columns.H(column, null);
