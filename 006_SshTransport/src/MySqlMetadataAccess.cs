@@ -1144,7 +1144,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			// the six fixed columns, then one slot per customized sys_tables column, then one per
 			// customized sys_views column. For example, two table extras and one view extra give
 			// nine values per row.
-			ObjectList2 values = new ObjectList2(tablesViewsColumnIndex.i());
+			ObjectList2 values = new ObjectList2(tablesViewsColumnIndex.GetCount());
 			TableInfo info = tables.D(index);
 			values.Add(info.GetCatalogName());
 			values.Add(info.GetSchemaName());
@@ -1788,7 +1788,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				tablesViewsColumnIndex = new NameMap();
 				for (int index = 0; index < ordinal; index++)
 				{
-					tablesViewsColumnIndex.w(tablesViewsColumns.GetAt(index).GetColumnName().ToLower(), (object)index);
+					tablesViewsColumnIndex.Put(tablesViewsColumns.GetAt(index).GetColumnName().ToLower(), (object)index);
 				}
 			}
 		}
@@ -1966,7 +1966,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "IsHidden", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
 		table.Add(ColumnDefinitionFactory.Create(catalog, schema, tableName, "IsArray", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
 		NameMap extraInfo = new NameMap();
-		extraInfo.w("IsPseudoColumn", "true");
+		extraInfo.Put("IsPseudoColumn", "true");
 		// This column carries the IsPseudoColumn extra info flag that GetColumnRows reads back.
 		table.Add(ColumnDefinitionFactory.CreateWithExtraInfo(catalog, schema, tableName, "IsPseudoColumn", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false, false, null, extraInfo));
 		bool check = customColumns != null;

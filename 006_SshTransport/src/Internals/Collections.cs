@@ -85,7 +85,7 @@ namespace SshTransport
 	{
 		public NameMap() : base(StringComparer.OrdinalIgnoreCase) { }
 
-		public void w(object name, object value) { this[name] = value; }
-		public int i() { return Count; }
+		public void Put(object name, object value) { this[name] = value; }
+		public int GetCount() { return Count; }
 	}
 }
