@@ -18,7 +18,7 @@ namespace SshTransport
 
 		public bool HasMoreBytes()
 		{
-			return source.pe() > 0L;
+			return source.Remaining() > 0L;
 		}
 
 		public string ReadString(CharsetSettings charset)
@@ -97,7 +97,7 @@ namespace SshTransport
 		/// </summary>
 		public int ReadByte()
 		{
-			int value = source.pN();
+			int value = source.ReadByte();
 			if (value == -1)
 			{
 				ThrowEndOfStream();
@@ -134,7 +134,7 @@ namespace SshTransport
 		public byte[] ReadBytes(int count)
 		{
 			byte[] bytes = new byte[count];
-			source.QM(bytes, 0, count);
+			source.Read(bytes, 0, count);
 			return bytes;
 		}
 

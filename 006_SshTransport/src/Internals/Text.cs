@@ -112,8 +112,8 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// Byte source over an array: pN reads one byte (-1 at the end), QM reads a range, pe counts
-	/// the bytes left.
+	/// Byte source over an array: ReadByte reads one byte (-1 at the end), Read reads a range,
+	/// Remaining counts the bytes left.
 	/// </summary>
 	internal class ByteSource
 	{
@@ -122,9 +122,9 @@ namespace SshTransport
 
 		public ByteSource(byte[] data) { this.data = data ?? new byte[0]; }
 
-		public int pN() { return position < data.Length ? data[position++] : -1; }
-		public long pe() { return data.Length - position; }
-		public int QM(byte[] target, int offset, int count)
+		public int ReadByte() { return position < data.Length ? data[position++] : -1; }
+		public long Remaining() { return data.Length - position; }
+		public int Read(byte[] target, int offset, int count)
 		{
 			if (count > data.Length - position)
 			{
