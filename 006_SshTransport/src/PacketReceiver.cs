@@ -67,7 +67,7 @@ namespace SshTransport
 			bool flag = this.bufferPool != null;
 			if (flag)
 			{
-				this.bufferPool.n();
+				this.bufferPool.Clear();
 			}
 		}
 
@@ -225,7 +225,7 @@ namespace SshTransport
 				flag = (packet.Length >= PacketReceiver.poolThreshold);
 				if (flag)
 				{
-					this.bufferPool.n(packet);
+					this.bufferPool.Return(packet);
 				}
 			}
 		}
@@ -246,7 +246,7 @@ namespace SshTransport
 			}
 			else
 			{
-				array = this.bufferPool.O(packetLength);
+				array = this.bufferPool.Take(packetLength);
 			}
 			ArrayUtil.Copy(originalBuffer, offsetInBuffer, array, 0, packetLength);
 			return array;

@@ -137,14 +137,14 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// Pool of large receive buffers: O takes one of at least the size, n(buffer) gives one back,
-	/// n() drops them all.
+	/// Pool of large receive buffers: Take takes one of the size, Return(buffer) gives one back,
+	/// Clear() drops them all.
 	/// </summary>
 	internal class BufferPool
 	{
 		private System.Collections.Generic.List<byte[]> free = new System.Collections.Generic.List<byte[]>();
 
-		public byte[] O(int size)
+		public byte[] Take(int size)
 		{
 			lock (free)
 			{
@@ -161,8 +161,8 @@ namespace SshTransport
 			return new byte[size];
 		}
 
-		public void n(byte[] buffer) { lock (free) free.Add(buffer); }
-		public void n() { lock (free) free.Clear(); }
+		public void Return(byte[] buffer) { lock (free) free.Add(buffer); }
+		public void Clear() { lock (free) free.Clear(); }
 	}
 
 	internal interface IByteReader
