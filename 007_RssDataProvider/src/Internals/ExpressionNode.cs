@@ -1,4 +1,4 @@
-// The base of the part's expression nodes (BinaryOperation in RssDataProvider.cs), written from
+// The base of the part's expression nodes (BinaryOperation in FieldTypeDetector.cs), written from
 // its caller.
 namespace RssDataProvider
 {

@@ -1,4 +1,4 @@
-// The part's date parser (FieldTypeDetector in RssDataProvider.cs), written from its caller: it
+// The part's date parser (FieldTypeDetector.cs), written from its caller: it
 // parses a value in a date pattern given in the Java style ("EEE, dd MMM yyyy HH:mm:ss Z") and
 // gives the time of day of the result.
 namespace RssDataProvider
