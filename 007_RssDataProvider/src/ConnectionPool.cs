@@ -58,24 +58,24 @@ namespace RssDataProvider {
 
         public static string BuildKey(string url, string account, string contentCacheKey, string authContentCacheKey) {
             JsonBuilder builder = new JsonBuilder();
-            builder.Be("U>");
+            builder.Append("U>");
 
             // Throws UriFormatException on a malformed or relative URL, and ArgumentNullException
             // on null.
             System.Uri uri = new System.Uri(url);
-            builder.Be(uri.Scheme).Be("://").Be(uri.Host).Be(":").Be(uri.Port);
+            builder.Append(uri.Scheme).Append("://").Append(uri.Host).Append(":").Append(uri.Port);
             if (account != null && account.Length > 0) {
-                builder.Be("&A>").Be(account);
+                builder.Append("&A>").Append(account);
             }
 
             if (contentCacheKey != null && contentCacheKey.Length > 0) {
                 // Cache keys enter only as their string hash codes, so two distinct keys with
                 // equal hashes map to the same pool.
-                builder.Be("&C>").Be((contentCacheKey.GetHashCode() + "").ToString());
+                builder.Append("&C>").Append((contentCacheKey.GetHashCode() + "").ToString());
             }
 
             if (authContentCacheKey != null && authContentCacheKey.Length > 0) {
-                builder.Be("&CS>").Be(authContentCacheKey.GetHashCode());
+                builder.Append("&CS>").Append(authContentCacheKey.GetHashCode());
             }
 
             return builder.ToString();
@@ -625,10 +625,10 @@ namespace RssDataProvider {
                     // message or code.
                     string value = this.jsonNavigator.t() == 5 ? null : JsonText.Trim(this.jsonNavigator.p(), true);
                     if (!JsonText.IsNullOrEmpty(value)) {
-                        if (this.message.s() > 0) {
-                            this.message.Jd(0, "[" + value + "] ");
+                        if (this.message.Length() > 0) {
+                            this.message.Insert(0, "[" + value + "] ");
                         } else {
-                            this.message.Be("[" + value + "] ");
+                            this.message.Append("[" + value + "] ");
                         }
 
                         errorCode = value;
@@ -649,7 +649,7 @@ namespace RssDataProvider {
                     // seenMessages stops the same text being appended twice when several paths
                     // resolve to it.
                     if (!JsonText.IsNullOrEmpty(value) && !seenMessages.Contains(value)) {
-                        this.message.Be(value + (value.EndsWith(".") ? " " : ". "));
+                        this.message.Append(value + (value.EndsWith(".") ? " " : ". "));
                         seenMessages.Add(value);
                     }
                 }
@@ -701,9 +701,9 @@ namespace RssDataProvider {
             for (int i = 0; i < count; i++) {
                 navigator.N(path + "/[" + (i + 1) + "]");
                 if (!JsonText.IsNullOrEmpty(navigator.p())) {
-                    builder.Be(navigator.p()).Be(" ");
+                    builder.Append(navigator.p()).Append(" ");
                 } else {
-                    builder.Be(CollectText(navigator));
+                    builder.Append(CollectText(navigator));
                 }
             }
 
@@ -753,10 +753,10 @@ namespace RssDataProvider {
                     }
 
                     if (!JsonText.IsNullOrEmpty(value)) {
-                        if (this.message.s() > 0) {
-                            this.message.Jd(0, "[" + value + "] ");
+                        if (this.message.Length() > 0) {
+                            this.message.Insert(0, "[" + value + "] ");
                         } else {
-                            this.message.Be("[" + value + "] ");
+                            this.message.Append("[" + value + "] ");
                         }
 
                         errorCode = value;
@@ -783,7 +783,7 @@ namespace RssDataProvider {
                         }
 
                         if (!JsonText.IsNullOrEmpty(value) && !seenMessages.Contains(value)) {
-                            this.message.Be(value + (value.EndsWith(".") ? " " : ". "));
+                            this.message.Append(value + (value.EndsWith(".") ? " " : ". "));
                             seenMessages.Add(value);
                         }
                     }

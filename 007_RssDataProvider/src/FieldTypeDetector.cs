@@ -254,7 +254,7 @@ internal sealed class Tokenizer
 						{
 							quoteState = QuoteDouble;
 						}
-						token.Be(c);
+						token.Append(c);
 					}
 					continue;
 				}
@@ -272,11 +272,11 @@ internal sealed class Tokenizer
 				if (this.tokenState == TokenOperand)
 				{
 					// A leading '.' gets a 0 in front, so ".5" becomes "0.5".
-					if (c == '.' && token.s() == 0)
+					if (c == '.' && token.Length() == 0)
 					{
-						token.Be('0');
+						token.Append('0');
 					}
-					token.Be(c);
+					token.Append(c);
 				}
 				else if (this.tokenState == TokenOperator)
 				{
@@ -289,9 +289,9 @@ internal sealed class Tokenizer
 				{
 					this.tokenState = TokenOperand;
 				}
-				if (token.s() > 0)
+				if (token.Length() > 0)
 				{
-					token.Be(c);
+					token.Append(c);
 				}
 				else
 				{
@@ -305,7 +305,7 @@ internal sealed class Tokenizer
 					{
 						return "0";
 					}
-					token.Be(c);
+					token.Append(c);
 				}
 			}
 			else
@@ -316,7 +316,7 @@ internal sealed class Tokenizer
 				}
 				if (this.tokenState == TokenOperator)
 				{
-					token.Be(c);
+					token.Append(c);
 					switch (c)
 					{
 					case '*':
@@ -386,7 +386,7 @@ internal sealed class Tokenizer
 		{
 			return false;
 		}
-		token.Be(expected);
+		token.Append(expected);
 		this.position++;
 		return true;
 	}

@@ -163,8 +163,8 @@ namespace RssDataProvider {
                             }
                             TextBuilder builder = new TextBuilder();
                             EvdeFen.Sql.SqlBuilder sqlBuilder = EvdeFen.Sql.SqlBuilder.CreateBuilder();
-                            builder.Be(sqlBuilder.BuildExpr(column));
-                            builder.Be(" ").Be(listText);
+                            builder.Append(sqlBuilder.BuildExpr(column));
+                            builder.Append(" ").Append(listText);
                             return new FilterResult(isFinal, builder.ToString(), resultFlag);
                         }
                     }

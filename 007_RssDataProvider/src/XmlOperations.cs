@@ -319,12 +319,12 @@ TextBuilder builder=new TextBuilder();
 int valueCount=useVector?row.CB(index):row.CB(name);
 for(int j=0;j<valueCount;j++)
 {
-if(builder.s()>0)
-builder.Be("\r\n");
+if(builder.Length()>0)
+builder.Append("\r\n");
 if(useVector)
-builder.Be(row.JO(index,j));
+builder.Append(row.JO(index,j));
 else
-builder.Be(row.JO(name,j));
+builder.Append(row.JO(name,j));
 string key=aggregateName+"["+j+"]";
 if(SplitAggregates.ContainsKey(key))
 {
@@ -876,10 +876,10 @@ public override void OnElementEnd(string namespaceUri,string prefix,string name,
 {
 if(IsTargetPath())
 {
-pathBuilder.w(0);
-pathBuilder.Be('/');
+pathBuilder.SetLength(0);
+pathBuilder.Append('/');
 for(int i=0;i<pathParts.Length;i++)
-pathBuilder.Be('[').Be(positions[i]).Be("]/");
+pathBuilder.Append('[').Append(positions[i]).Append("]/");
 string path=pathBuilder.ToString();
 SetCurrentBaseUri(path);
 try

@@ -125,7 +125,7 @@ namespace RssDataProvider
 				}
 			 }
 			 xml.h();
-			 xpath_dsn.w(0);
+			 xpath_dsn.SetLength(0);
 			 xpstack_start = new int[64];
 			 xpstack_idx = -1;
 			 lookForFlattenRecords = jsdn != null && jsdn.Count > 0;
@@ -216,7 +216,7 @@ namespace RssDataProvider
 			 }
 			 try
 			 {
-				xmlstr_path.Be(nodeName);
+				xmlstr_path.Append(nodeName);
 			 }
 			 catch (Exception ex)
 			 {
@@ -232,10 +232,10 @@ namespace RssDataProvider
 			 }
 			 // Text seen before a child starts belongs to the parent. It is parked in
 			 // xmlstr_append and restored when the child closes.
-			 if (xmlstr_path.s() > 0)
+			 if (xmlstr_path.Length() > 0)
 			 {
 				 xmlstr_append = xmlstr_path.ToString();
-				 xmlstr_path.w(0);
+				 xmlstr_path.SetLength(0);
 				flattenOutput = false;
 			 }
 			 flattenOutput = flatten;
@@ -282,7 +282,7 @@ namespace RssDataProvider
 					}
 				 }
 
-				if (handledBefore && xml.u() == false && xpath_dsn.s() == 0)
+				if (handledBefore && xml.u() == false && xpath_dsn.Length() == 0)
 				{
 					xml.i("/");
 				}
@@ -306,14 +306,14 @@ namespace RssDataProvider
 
 								for (int i = 0;i < stackOfOuterNodes.Count();++i)
 								{
-									appendPath.Be("/").Be(stackOfOuterNodes.GetName(i));
+									appendPath.Append("/").Append(stackOfOuterNodes.GetName(i));
 								}
 
 								xml.q(search_rfek + "[_repeatpath]", "_repeatpath", appendPath.ToString());
 								xml.q(search_rfek + "[_wildcardrepeatpath]", "_wildcardrepeatpath", JsonText.Replace(search_rfek, "%", "*"));
 							}
-							xpath_dsn.w(0);
-							xpath_dsn.Be(search_rfek);
+							xpath_dsn.SetLength(0);
+							xpath_dsn.Append(search_rfek);
 							 int idx = -1;
 							xpstack_idx = -1;
 							// Rebuilds the path stack offsets from every '/' in the repeat path,
@@ -411,7 +411,7 @@ namespace RssDataProvider
 						FlushRecords();
 					}
 					flattenOutput = false;
-					xmlstr_path.w(0);
+					xmlstr_path.SetLength(0);
 					stackOfOuterNodes.Pop();
 					this.PopPath();
 					return;
@@ -449,10 +449,10 @@ namespace RssDataProvider
 				this.error = ex;
 			 }
 			 flattenOutput = false;
-			 xmlstr_path.w(0);
+			 xmlstr_path.SetLength(0);
 			 if (this.xmlstr_append != null)
 			 {
-				xmlstr_path.Be(xmlstr_append);
+				xmlstr_path.Append(xmlstr_append);
 				this.xmlstr_append = null;
 			 }
 			 stackOfOuterNodes.Pop();
@@ -465,7 +465,7 @@ namespace RssDataProvider
 			 {
 				return;
 			 }
-			 xmlstr_path.Be(value);
+			 xmlstr_path.Append(value);
 		}
 
 		public  void mB(string id)
@@ -588,8 +588,8 @@ namespace RssDataProvider
 		protected internal  void PushPath(string _tagName)
 		{
 			xpstack_idx++;
-			xpstack_start[xpstack_idx] = xpath_dsn.s();
-			xpath_dsn.Be(_tagName);
+			xpstack_start[xpstack_idx] = xpath_dsn.Length();
+			xpath_dsn.Append(_tagName);
 
 		}
 
@@ -599,7 +599,7 @@ namespace RssDataProvider
 			{
 				return;
 			}
-			xpath_dsn.w(xpstack_start[xpstack_idx]);
+			xpath_dsn.SetLength(xpstack_start[xpstack_idx]);
 			xpstack_idx--;
 		}
 

@@ -87,7 +87,7 @@ namespace RssDataProvider
 			{
 				 try
 				 {
-					if (swrp.s() > xml.o().Length)
+					if (swrp.Length() > xml.o().Length)
 					{
 						// If the parent is a repeated sibling (index > 0) and was recorded as a
 						// parent, its index goes into the repeat path, e.g. "[1]/child".
@@ -105,7 +105,7 @@ namespace RssDataProvider
 						// At or above the row element, the repeat path restarts from the full
 						// current path.
 						swrpIdx = -1;
-						 swrp.w(0);
+						 swrp.SetLength(0);
 						PushRepeatPath(xpath_dsn.ToString());
 					}
 					wasFlattened = true;
@@ -154,7 +154,7 @@ namespace RssDataProvider
 			for (int i = 0;i < as1;i++)
 			{
 				 string path_value;
-				if (stackOfOuterNodes.CurrentIndex() > 0 && xpath_dsn.s() > xml.o().Length && fek_ftsr.ContainsKey(xpath_dsn.ToString()))
+				if (stackOfOuterNodes.CurrentIndex() > 0 && xpath_dsn.Length() > xml.o().Length && fek_ftsr.ContainsKey(xpath_dsn.ToString()))
 				{
 					path_value = swrp.ToString() + "[" + stackOfOuterNodes.CurrentIndex() + "]@" + reader.GetChildName(i);
 				}
@@ -211,7 +211,7 @@ namespace RssDataProvider
 			}
 			if (includeNulls && xml.u())
 			{
-				if (lookAheads && xpath_dsn.f(keyPeriodProtector) > 0)
+				if (lookAheads && xpath_dsn.IndexOf(keyPeriodProtector) > 0)
 				{
 					base.StoreValue(keyname, false);
 					return;
@@ -282,8 +282,8 @@ namespace RssDataProvider
 		private void PushRepeatPath(string _tagName)
 		{
 			   swrpIdx++;
-			   xpstackSWRP[swrpIdx] = swrp.s();
-			   swrp.Be(_tagName);
+			   xpstackSWRP[swrpIdx] = swrp.Length();
+			   swrp.Append(_tagName);
 		}
 
 		private void PopRepeatPath()
@@ -292,7 +292,7 @@ namespace RssDataProvider
 			 {
 				return;
 			 }
-			 swrp.w(xpstackSWRP[swrpIdx]);
+			 swrp.SetLength(xpstackSWRP[swrpIdx]);
 			 swrpIdx--;
 		}
 	}

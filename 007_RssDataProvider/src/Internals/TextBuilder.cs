@@ -1,5 +1,6 @@
-// The part's string builder, written from its callers (Be appends and returns the builder, s() is
-// the length, w(n) cuts to n). JsonBuilder is the same builder under the name other files use.
+// The part's string builder, written from its callers (Append appends and returns the builder,
+// Length() is the length, SetLength(n) cuts to n). JsonBuilder is the same builder under the name
+// other files use.
 namespace RssDataProvider
 {
     using System.Text;
@@ -8,21 +9,16 @@ namespace RssDataProvider
     {
         private readonly StringBuilder sb = new StringBuilder();
 
-        public TextBuilder Be(string s) { sb.Append(s); return this; }
-        public TextBuilder Be(char c) { sb.Append(c); return this; }
-        public TextBuilder Be(int i) { sb.Append(i); return this; }
-        public TextBuilder Be(object o) { sb.Append(o); return this; }
-        public TextBuilder Append(string s) => Be(s);
-        public TextBuilder Append(char c) => Be(c);
-        public TextBuilder Append(object o) => Be(o);
+        public TextBuilder Append(string s) { sb.Append(s); return this; }
+        public TextBuilder Append(char c) { sb.Append(c); return this; }
+        public TextBuilder Append(int i) { sb.Append(i); return this; }
+        public TextBuilder Append(object o) { sb.Append(o); return this; }
         /// <summary>Inserts text at a position.</summary>
-        public TextBuilder Jd(int index, string s) { sb.Insert(index, s); return this; }
-        public int s() => sb.Length;
-        public int f(string value) => sb.ToString().IndexOf(value, System.StringComparison.Ordinal);
+        public TextBuilder Insert(int index, string s) { sb.Insert(index, s); return this; }
+        public int IndexOf(string value) => sb.ToString().IndexOf(value, System.StringComparison.Ordinal);
         public int Length() => sb.Length;
         public int GetLength() => sb.Length;
         public void SetLength(int length) { sb.Length = length; }
-        public void w(int length) { sb.Length = length; }
         public void Clear() { sb.Length = 0; }
         public override string ToString() => sb.ToString();
     }
