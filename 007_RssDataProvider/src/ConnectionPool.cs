@@ -350,7 +350,7 @@ namespace RssDataProvider {
                         if (connection != null) {
                             // A connection is kept only if its expiry u() is not yet behind the
                             // current time L() and f() still reports it usable.
-                            if (connection.u() < ArrayUtil.L() || !connection.f()) {
+                            if (connection.u() < ArrayUtil.NowMillis() || !connection.f()) {
                                 Close(connection);
                             } else {
                                 // False leaves the expiry untouched: PutBack then sets it to -1
@@ -372,7 +372,7 @@ namespace RssDataProvider {
             string url = connection.r();
             // Returning after use renews the idle deadline, for example now + 180000 ms with the
             // registry default; renewExpiry false yields -1.
-            long expiry = renewExpiry ? ArrayUtil.L() + maxIdleTime : -1;
+            long expiry = renewExpiry ? ArrayUtil.NowMillis() + maxIdleTime : -1;
 
             if (!connection.f()) {
                 Close(connection);
@@ -426,11 +426,11 @@ namespace RssDataProvider {
 
             bool acquired = false;
             PooledConnection connection = null;
-            long deadline = timeout + ArrayUtil.L();
+            long deadline = timeout + ArrayUtil.NowMillis();
 
             // A timeout of zero or less loops until a permit arrives, waking every 20 ms; a
             // positive timeout gives up once the deadline passes, so the caller gets null.
-            while (timeout <= 0 || (timeout > 0 && deadline > ArrayUtil.L())) {
+            while (timeout <= 0 || (timeout > 0 && deadline > ArrayUtil.NowMillis())) {
                 try {
                     if (timeout <= 0) {
                         acquired = available.WaitOne(/*pollTimeOut=*/20);

@@ -1134,7 +1134,7 @@ internal class Utf8ByteBuffer
 			// end is exclusive, so count is the number of bytes copied.
 			int count = end - start;
 			EnsureCapacity(count);
-			ArrayUtil.S(bytes, start, buffer, this.length, count);
+			ArrayUtil.Copy(bytes, start, buffer, this.length, count);
 			this.length += count;
 		}
 		return this;
@@ -1150,7 +1150,7 @@ internal class Utf8ByteBuffer
 		// Out-of-range or empty ranges are ignored rather than thrown; end is exclusive.
 		if (0 <= start && start < end && end <= this.length)
 		{
-			ArrayUtil.S(buffer, end, buffer, start, this.length - end);
+			ArrayUtil.Copy(buffer, end, buffer, start, this.length - end);
 			this.length -= end - start;
 		}
 		return this;
@@ -1163,7 +1163,7 @@ internal class Utf8ByteBuffer
 			// Grows to the needed size plus a quarter. For example, 256 bytes holding 250 with 20
 			// more needed becomes 270 + 67 = 337.
 			byte[] grown = new byte[needed + needed / 4];
-			ArrayUtil.S(buffer, 0, grown, 0, this.length);
+			ArrayUtil.Copy(buffer, 0, grown, 0, this.length);
 			buffer = grown;
 			if (collectOnGrow)
 			{
@@ -1174,7 +1174,7 @@ internal class Utf8ByteBuffer
     public byte[] ToArray()
 	{
 		byte[] result = new byte[this.length];
-		ArrayUtil.S(buffer, 0, result, 0, this.length);
+		ArrayUtil.Copy(buffer, 0, result, 0, this.length);
 		return result;
 	}
     public int GetLength()

@@ -167,19 +167,19 @@ namespace RssDataProvider
 				{
 					nsize *= 2;
 					string[] tempStr = new string[nsize];
-					ArrayUtil.S(name, 0, tempStr, 0, count);
+					ArrayUtil.Copy(name, 0, tempStr, 0, count);
 					name = tempStr;
 
 					int[] tempInt = new int[nsize];
-					ArrayUtil.S(iidx, 0, tempInt, 0, count);
+					ArrayUtil.Copy(iidx, 0, tempInt, 0, count);
 					iidx = tempInt;
 
 					ObjectList[] temp = new ObjectList[nsize];
-					ArrayUtil.S(inames, 0, temp, 0, count);
+					ArrayUtil.Copy(inames, 0, temp, 0, count);
 					inames = temp;
 
 					ObjectList[] temp2 = new ObjectList[nsize];
-					ArrayUtil.S(iparents, 0, temp2, 0, count);
+					ArrayUtil.Copy(iparents, 0, temp2, 0, count);
 					iparents = temp2;
 				}
 

@@ -303,8 +303,8 @@ namespace RssDataProvider
     internal static class ArrayUtil
     {
         /// <summary>The current time in milliseconds.</summary>
-        public static long L() => DateTime.UtcNow.Ticks / TimeSpan.TicksPerMillisecond;
-        public static void S(Array source, int sourceIndex, Array target, int targetIndex, int length) => Array.Copy(source, sourceIndex, target, targetIndex, length);
+        public static long NowMillis() => DateTime.UtcNow.Ticks / TimeSpan.TicksPerMillisecond;
+        public static void Copy(Array source, int sourceIndex, Array target, int targetIndex, int length) => Array.Copy(source, sourceIndex, target, targetIndex, length);
     }
 
     /// <summary>SQL LIKE matching: '%' any run, '_' one character, case ignored.</summary>
