@@ -389,7 +389,7 @@ namespace Twitter.Connector
 					arguments[0] = new ContextWrapper(this);
 					offset = 1;
 				}
-				ArrayUtil.J(args, 0, arguments, offset, args.Length);
+				ArrayUtil.Copy(args, 0, arguments, offset, args.Length);
 				value = method.Invoke(null, arguments);
 			}
 			catch (Exception ex)

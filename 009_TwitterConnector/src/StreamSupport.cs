@@ -51,7 +51,7 @@ namespace Twitter.Connector
         }
 
         /// <summary>Copies length items of one array into another.</summary>
-        public static void J(Array source, int sourceIndex, Array target, int targetIndex, int length)
+        public static void Copy(Array source, int sourceIndex, Array target, int targetIndex, int length)
         {
             Array.Copy(source, sourceIndex, target, targetIndex, length);
         }
