@@ -82,7 +82,7 @@ internal sealed class BinaryOperation : ExpressionNode
 		case OpNotEqual:
 			return left.Equals(right) ? 0 : 1;
 		case OpLike:
-			return TextComparer.u(left, right) ? 1 : 0;
+			return TextComparer.MatchesLike(left, right) ? 1 : 0;
 		case OpMatches:
 			return new Regex(right).Match(left).Success ? 1 : 0;
 		case OpAnd:

@@ -313,7 +313,7 @@ namespace RssDataProvider
         /// <summary>Whether a value matches a pattern that ReplaceLikePatternToStandardPattern made.</summary>
         public static bool Like(string value, string regex) => Regex.IsMatch(value, regex, RegexOptions.IgnoreCase | RegexOptions.Singleline);
 
-        public static bool u(string value, string pattern)
+        public static bool MatchesLike(string value, string pattern)
         {
             string regex = "^" + Regex.Escape(pattern).Replace("%", ".*").Replace("_", ".") + "$";
             return Regex.IsMatch(value, regex, RegexOptions.IgnoreCase | RegexOptions.Singleline);
