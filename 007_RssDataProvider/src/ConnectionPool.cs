@@ -106,7 +106,7 @@ namespace RssDataProvider {
 
             // Null means the pool was at its limit and no connection came back within the wait.
             if (connection != null) {
-                connection.s();
+                connection.MarkInUse();
             }
 
             return connection;
@@ -119,9 +119,9 @@ namespace RssDataProvider {
         /// </summary>
         /// <param name="connection"></param>
         public void Release(PooledConnection connection) {
-            string key = connection.T();
+            string key = connection.GetKey();
             if (key == null || key.Length == 0) {
-                connection.o(); // don't put it in the pool -- just close it
+                connection.Close(); // don't put it in the pool -- just close it
             } else {
                 ConnectionPool pool = GetPool(key);
                 pool.ReturnConnection(connection);
@@ -133,9 +133,9 @@ namespace RssDataProvider {
         /// than queued for reuse.
         /// </summary>
         public void Return(PooledConnection connection) {
-            string key = connection.T();
+            string key = connection.GetKey();
             if (key == null || key.Length == 0) {
-                connection.o();
+                connection.Close();
                 return;
             }
 
@@ -294,7 +294,7 @@ namespace RssDataProvider {
             // A polled connection that f() reports unusable is closed here, which frees a slot in
             // openCount so a replacement can be created below.
             if (connection != null) {
-                if (!connection.f()) {
+                if (!connection.IsOpen()) {
                     Close(connection);
                     connection = null;
                 }
@@ -350,7 +350,7 @@ namespace RssDataProvider {
                         if (connection != null) {
                             // A connection is kept only if its expiry u() is not yet behind the
                             // current time L() and f() still reports it usable.
-                            if (connection.u() < ArrayUtil.NowMillis() || !connection.f()) {
+                            if (connection.GetExpiry() < ArrayUtil.NowMillis() || !connection.IsOpen()) {
                                 Close(connection);
                             } else {
                                 // False leaves the expiry untouched: PutBack then sets it to -1
@@ -369,18 +369,18 @@ namespace RssDataProvider {
             // Puts back a connection to the queue; the connection gets closed
             // instead if it is no longer usable or cannot be reused.
 
-            string url = connection.r();
+            string url = connection.GetUrl();
             // Returning after use renews the idle deadline, for example now + 180000 ms with the
             // registry default; renewExpiry false yields -1.
             long expiry = renewExpiry ? ArrayUtil.NowMillis() + maxIdleTime : -1;
 
-            if (!connection.f()) {
+            if (!connection.IsOpen()) {
                 Close(connection);
                 return;
             }
 
             // reset keep alive time
-            connection.o(expiry);
+            connection.MarkIdle(expiry);
 
             // make sure the underlying connection is reusable and if not
             // disconnect it.
@@ -410,7 +410,7 @@ namespace RssDataProvider {
             // Enqueue, counter increment and semaphore release happen under one lock so a poller
             // that wins the semaphore always finds an item to dequeue.
             lock (queueLock = this.queue) {
-                connection.i(url);
+                connection.SetUrl(url);
                 queue.Enqueue(connection);
                 System.Threading.Interlocked.Increment(ref this.queuedCount);
                 // The semaphore's maximum equals maxConnections; releasing beyond it throws
@@ -462,7 +462,7 @@ namespace RssDataProvider {
         private void Close(PooledConnection connection) {
             // decrement the total reamining count
             System.Threading.Interlocked.Decrement(ref openCount);
-            connection.o();
+            connection.Close();
         }
 
         /// <summary>

@@ -57,18 +57,18 @@ namespace RssDataProvider
 
         public PooledConnection(string key, int id) { this.key = key; this.id = id; }
 
-        public string T() => key;
+        public string GetKey() => key;
         /// <summary>Whether the connection can still be used.</summary>
-        public bool f() => open;
+        public bool IsOpen() => open;
         /// <summary>Marks the connection as taken.</summary>
-        public void s() { inUse = true; }
+        public void MarkInUse() { inUse = true; }
         /// <summary>Closes the connection.</summary>
-        public void o() { open = false; inUse = false; }
+        public void Close() { open = false; inUse = false; }
         /// <summary>Sets the idle deadline (milliseconds) and marks it free.</summary>
-        public void o(long deadline) { expiry = deadline; inUse = false; }
-        public long u() => expiry;
-        public string r() => url;
-        public void i(string value) { url = value; }
+        public void MarkIdle(long deadline) { expiry = deadline; inUse = false; }
+        public long GetExpiry() => expiry;
+        public string GetUrl() => url;
+        public void SetUrl(string value) { url = value; }
         public int GetId() => id;
     }
 
