@@ -35,7 +35,7 @@ namespace SshTransport {
  /// Resets only this instance's state; the static charset table is shared by every instance and
  /// filled once, while it is still empty, so later calls and Reset reuse it unchanged.
  /// </summary>
- internal void LoadDefaults(){  messenger=null;   serverCapabilities=0; clientCapabilities=0; timeZoneAliases.S(); lock(syncRoot){ if (charsets.n()==0){
+ internal void LoadDefaults(){  messenger=null;   serverCapabilities=0; clientCapabilities=0; timeZoneAliases.Clear(); lock(syncRoot){ if (charsets.GetCount()==0){
 // Arguments are the server name, the .NET encoding name, the code page and a per-character byte
 // count. In the multi-byte rows that count is the longest sequence the set can use, for example 3
 // for utf8 and 4 for utf8mb4.
@@ -112,10 +112,10 @@ AddCharset("win1251ukr","windows-1251",1251,1);
  // Runs on every call, outside the lock, after the shared table is known to be filled. If a lookup
  // found nothing the field would be null, and the encoding getters below fall back for that case.
  resultCharset=FindCharset("latin1");         clientCharset=FindCharset("utf8");
-javaCharsetNames.i();
-dotNetCharsetNames.i();
- codePages.i();
-codePageCharsetNames.i();
+javaCharsetNames.Clear();
+dotNetCharsetNames.Clear();
+ codePages.Clear();
+codePageCharsetNames.Clear();
 }
  internal void SetMessenger(MySqlMessenger a){
 messenger=a;
@@ -146,17 +146,17 @@ return a;
  /// Both lists are appended together, so position i in one always pairs with position i in the
  /// other. Adding a code page twice leaves the later mapping unreachable.
  /// </summary>
- internal void AddCodePageMapping(int a, string g){ codePages.c(a);   codePageCharsetNames.T(g); }
+ internal void AddCodePageMapping(int a, string g){ codePages.Add(a);   codePageCharsetNames.Add(g); }
  /// <summary>
  /// A null first name drops the whole pair, so the two lists never get out of step. A null second
  /// name is stored as it is.
  /// </summary>
- internal void AddJavaCharsetMapping(string a, string g){ if (a!=null){ javaCharsetNames.T(a);  dotNetCharsetNames.T(g); } }
+ internal void AddJavaCharsetMapping(string a, string g){ if (a!=null){ javaCharsetNames.Add(a);  dotNetCharsetNames.Add(g); } }
  /// <summary>
  /// Linear scan of the two parallel lists, so the first mapping added for a code page wins. An
  /// unmapped code page, including 0 or a negative value, yields "latin1" rather than null.
  /// </summary>
- public string GetCharsetNameForCodePage(int a){ for (int g=0; g<codePages.n(); g++){ if (codePages.f(g)==a){ return codePageCharsetNames.K(g); } } return "latin1"; }
+ public string GetCharsetNameForCodePage(int a){ for (int g=0; g<codePages.GetCount(); g++){ if (codePages.GetInt(g)==a){ return codePageCharsetNames.GetString(g); } } return "latin1"; }
  /// <summary>
  /// An unmapped code page ends up at the latin1 entry. The result is still null if the mapped name
  /// has no entry in the charset table.
@@ -174,7 +174,7 @@ return a;
  /// A null name, or one never added, returns null. The index found in the first list is used in the
  /// second, so the two lists must stay aligned.
  /// </summary>
- public string MapJavaToDotNetName(string a){ if (a!=null){ int g=javaCharsetNames.O(a); if (g>(-1)){ return dotNetCharsetNames.K(g); } } return null; }
+ public string MapJavaToDotNetName(string a){ if (a!=null){ int g=javaCharsetNames.IndexOf(a); if (g>(-1)){ return dotNetCharsetNames.GetString(g); } } return null; }
  public void SetSessionTimeZone(string a) { sessionTimeZone=a; }
  public CharsetSettings GetResultCharset() { CharsetSettings a=resultCharset; return a; }
  /// <summary>
@@ -199,7 +199,7 @@ return a;
     /// Returns the first entry, in registration order, for which IsCharset is true, or null when
     /// none matches. A name registered twice therefore always resolves to the earlier entry.
     /// </summary>
-    private CharsetSettings FindCharset(string a) { lock(syncRoot){ for (int g=0; g<charsets.n(); g++) { CharsetSettings l = charsets.V(g); if (l.IsCharset(a)) { return l; } } return null; }}
+    private CharsetSettings FindCharset(string a) { lock(syncRoot){ for (int g=0; g<charsets.GetCount(); g++) { CharsetSettings l = charsets.GetAt(g); if (l.IsCharset(a)) { return l; } } return null; }}
 
     /// <summary>
     /// Flat array of pairs: each even index holds a name and the next odd index holds the zone it

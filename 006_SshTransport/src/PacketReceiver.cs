@@ -67,7 +67,7 @@ namespace SshTransport
 			bool flag = this.bufferPool != null;
 			if (flag)
 			{
-				this.bufferPool.n();
+				this.bufferPool.Clear();
 			}
 		}
 
@@ -78,7 +78,7 @@ namespace SshTransport
 			Monitor.Enter(syncObject = this.syncRoot);
 			try
 			{
-				result = (this.packets != null && this.packets.U() > 0);
+				result = (this.packets != null && this.packets.GetCount() > 0);
 			}
 			finally
 			{
@@ -100,7 +100,7 @@ namespace SshTransport
 				{
 					this.paused = false;
 				}
-				else if (this.packets == null || this.packets.U() == 0)
+				else if (this.packets == null || this.packets.GetCount() == 0)
 				{
 					SecurityHelpers.Wait(this.syncRoot, this.timeout);
 				}
@@ -225,7 +225,7 @@ namespace SshTransport
 				flag = (packet.Length >= PacketReceiver.poolThreshold);
 				if (flag)
 				{
-					this.bufferPool.n(packet);
+					this.bufferPool.Return(packet);
 				}
 			}
 		}
@@ -246,7 +246,7 @@ namespace SshTransport
 			}
 			else
 			{
-				array = this.bufferPool.O(packetLength);
+				array = this.bufferPool.Take(packetLength);
 			}
 			ArrayUtil.Copy(originalBuffer, offsetInBuffer, array, 0, packetLength);
 			return array;
@@ -293,9 +293,9 @@ namespace SshTransport
 				bool flag = this.packets != null;
 				if (flag)
 				{
-					for (int i = 0; i < this.packets.U(); i++)
+					for (int i = 0; i < this.packets.GetCount(); i++)
 					{
-						target.Enqueue(this.packets.Jh(i));
+						target.Enqueue(this.packets.GetAt(i));
 					}
 					this.packets.Clear();
 				}

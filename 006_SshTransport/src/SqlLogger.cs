@@ -23,12 +23,12 @@ namespace SshTransport
 		public void Reset()
 		{
 			logLevel = 0;
-			targetText.S();
+			targetText.Clear();
 		}
 
 		public bool IsLoggingEnabled()
 		{
-			return logLevel > 0 && targetText.G() > 0;
+			return logLevel > 0 && targetText.GetLength() > 0;
 		}
 
 		public int GetLevel()
@@ -53,10 +53,10 @@ namespace SshTransport
 
 		public void LogHexDump(int level, string name, byte[] data, int offset, int length)
 		{
-			if (logLevel >= level && targetText.G() > 0)
+			if (logLevel >= level && targetText.GetLength() > 0)
 			{
 				TextBuffer text = new TextBuffer();
-				text.Ld("\r\n");
+				text.Append("\r\n");
 				int i = 1;
 				int j = offset;
 				while (j < length)
@@ -64,13 +64,13 @@ namespace SshTransport
 					byte value = data[j];
 					byte msb = (byte)((value >> 4) & 0xF);
 					byte lsb = (byte)((value >> 0) & 0xF);
-					text.Ld(HexDigits[msb]);
-					text.Ld(HexDigits[lsb]);
-					text.Ld(" ");
+					text.Append(HexDigits[msb]);
+					text.Append(HexDigits[lsb]);
+					text.Append(" ");
 
 					if (i % 16 == 0)
 					{
-						text.Ld("\r\n");
+						text.Append("\r\n");
 					}
 
 					j++;
@@ -82,7 +82,7 @@ namespace SshTransport
 
 		public void Log(int level, string name, string message)
 		{
-			if (logLevel >= level && targetText.G() > 0)
+			if (logLevel >= level && targetText.GetLength() > 0)
 			{
 				LogMessage(level, name, message, "");
 			}
@@ -121,24 +121,24 @@ namespace SshTransport
 
 		public void LogWithValue(int level, string name, string format, int fcol)
 		{
-			if (logLevel >= level && targetText.G() > 0)
+			if (logLevel >= level && targetText.GetLength() > 0)
 			{
 				SqlTextBuilder text = new SqlTextBuilder();
-				text.eQ(fcol);
-				LogMessage(level, name, format, text.V());
+				text.Append(fcol);
+				LogMessage(level, name, format, text.GetText());
 			}
 		}
 
 		public void LogMessage(int level, string name, string format, string message)
 		{
-			if (logLevel >= level && targetText.G() > 0)
+			if (logLevel >= level && targetText.GetLength() > 0)
 			{
 				SqlTextBuilder text = new SqlTextBuilder();
-				text.ed(name);
-				text.ed(" ");
-				text.ed(format);
-				text.ed(message);
-				WriteEntry(level, text.V());
+				text.Append(name);
+				text.Append(" ");
+				text.Append(format);
+				text.Append(message);
+				WriteEntry(level, text.GetText());
 			}
 		}
 
@@ -148,7 +148,7 @@ namespace SshTransport
 			{
 				if (sink == null)
 				{
-					sink = LogFileSink.P(targetText.V(), logLevel, logTarget);
+					sink = LogFileSink.P(targetText.GetText(), logLevel, logTarget);
 				}
 
 				if (sink != null)

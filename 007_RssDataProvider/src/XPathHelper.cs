@@ -15,7 +15,7 @@ namespace RssDataProvider
             {
                 throw new CacheException("XPathHelper", "XPath handler must be set");
             }
-            if (StringUtil2.XO(d))
+            if (StringUtil2.IsNullOrEmpty(d))
             {
                 k = null;
             }
@@ -31,7 +31,7 @@ namespace RssDataProvider
                     if (NavigateTo(b, e))
                     {
                         // When the path ends in an @attribute, that step is the last parsed node.
-                        g = e.M(e.E() - 1);
+                        g = e.Get(e.Size() - 1);
                         if (g.Kind == 1)
                         {
                             k = b.UZ(g.Name);
@@ -81,7 +81,7 @@ namespace RssDataProvider
                 throw new CacheException("XPathHelper", "XPath handler must be set");
             }
             g = new StringList<string>();
-            if (StringUtil2.XO(d))
+            if (StringUtil2.IsNullOrEmpty(d))
             {
                 am = g;
             }
@@ -101,7 +101,7 @@ namespace RssDataProvider
                 }
                 else
                 {
-                    l = StringUtil2.Cm(b.Ud(), "/");
+                    l = StringUtil2.IfEmpty(b.Ud(), "/");
                     m = k.StartsWith("/");
                     n = null;
                     r = null;
@@ -141,7 +141,7 @@ namespace RssDataProvider
                         }
                         r = ParsePath(k, r);
                     }
-                    if (r == null || r.E() <= 0)
+                    if (r == null || r.Size() <= 0)
                     {
                         am = g;
                     }
@@ -156,12 +156,12 @@ namespace RssDataProvider
                                 if (m)
                                 {
                                     b.US(y = "/[1]/");
-                                    v = r.E() > 1 ? r.k(1) : null;
+                                    v = r.Size() > 1 ? r.Get(1) : null;
                                     // The parsed path starts with an empty root node and then the
                                     // first real step. A plain "[1]" step is taken as given; any
                                     // other step must pass MatchesNode against the root, or the
                                     // result is empty.
-                                    if (v != null && (v.Kind != 0 || !"[1]".Equals(v.Name) || (v.Predicates != null && v.Predicates.E() > 0)) && !MatchesNode(b, y, v))
+                                    if (v != null && (v.Kind != 0 || !"[1]".Equals(v.Name) || (v.Predicates != null && v.Predicates.Size() > 0)) && !MatchesNode(b, y, v))
                                     {
                                         return g;
                                     }
@@ -172,7 +172,7 @@ namespace RssDataProvider
                                     // Counts the leading steps that the current position and the
                                     // requested path share, so that the search starts from the
                                     // deepest common ancestor and not from the root.
-                                    while (x < n.E() && x < r.E() && n.k(x).Equals(r.k(x)))
+                                    while (x < n.Size() && x < r.Size() && n.Get(x).Equals(r.Get(x)))
                                     {
                                         x++;
                                     }
@@ -182,12 +182,12 @@ namespace RssDataProvider
                                     {
                                         return g;
                                     }
-                                    if (x < n.E())
+                                    if (x < n.Size())
                                     {
                                         z = new StringBuilder();
                                         for (aa = 0; aa < x; aa++)
                                         {
-                                            z.Append(n.k(aa).Name).Append("/");
+                                            z.Append(n.Get(aa).Name).Append("/");
                                         }
                                         b.US(y = z.ToString());
                                     }
@@ -212,20 +212,20 @@ namespace RssDataProvider
                                 // Breadth-first expansion. Each pass swaps the previous level's
                                 // matches into ad and collects the next level into g. The loop
                                 // stops early once a level yields no matches.
-                                while (x < r.E() && g.E() > 0)
+                                while (x < r.Size() && g.Size() > 0)
                                 {
                                     ad.Clear();
                                     ad = g;
                                     g = new StringList<string>();
-                                    ae = r.k(x);
+                                    ae = r.Get(x);
                                     // True only for a bare positional step such as "[3]" with no
                                     // predicates, where the text between the brackets passes AS;
                                     // such a step is taken directly instead of scanning the
                                     // children.
-                                    af = ae.Kind == 0 && ae.Name != null && (ae.Predicates == null || ae.Predicates.E() <= 0) && (ae.Name.Contains("[") && ae.Name.EndsWith("]")) && StringUtil2.AS(StringUtil.D(ae.Name, ae.Name.IndexOf('[') + 1, ae.Name.Length - 1));
-                                    for (aa = 0; aa < ad.E(); aa++)
+                                    af = ae.Kind == 0 && ae.Name != null && (ae.Predicates == null || ae.Predicates.Size() <= 0) && (ae.Name.Contains("[") && ae.Name.EndsWith("]")) && StringUtil2.IsNumber(StringUtil.Substring(ae.Name, ae.Name.IndexOf('[') + 1, ae.Name.Length - 1));
+                                    for (aa = 0; aa < ad.Size(); aa++)
                                     {
-                                        ag = ad.k(aa);
+                                        ag = ad.Get(aa);
                                         b.US(ag);
                                         if (af)
                                         {
@@ -260,7 +260,7 @@ namespace RssDataProvider
                                 // Stopping before every step was consumed means some level matched
                                 // nothing, so the partial list is cleared and the result is empty
                                 // rather than a set of ancestors.
-                                if (x < r.E())
+                                if (x < r.Size())
                                 {
                                     g.Clear();
                                 }
@@ -347,21 +347,21 @@ namespace RssDataProvider
             {
                 throw new CacheException("XPathHelper", "XPath handler must be set");
             }
-            if (d == null || d.E() == 0)
+            if (d == null || d.Size() == 0)
             {
                 m = false;
             }
             else
             {
                 e = new StringBuilder();
-                for (g = 0; g < d.E(); g++)
+                for (g = 0; g < d.Size(); g++)
                 {
-                    k = d.M(g);
+                    k = d.Get(g);
                     // An attribute is allowed only as the last step. It is left out of the built
                     // string, and the caller reads it after navigation.
                     if (k.Kind == 1)
                     {
-                        if (g == d.E() - 1)
+                        if (g == d.Size() - 1)
                         {
                             break;
                         }
@@ -371,10 +371,10 @@ namespace RssDataProvider
                         }
                     }
                     l = k.Name;
-                    if (k.Predicates != null && k.Predicates.E() > 0)
+                    if (k.Predicates != null && k.Predicates.Size() > 0)
                     {
                         l = FindPredicateMatch(b, e.ToString(), k);
-                        if (StringUtil2.XO(l))
+                        if (StringUtil2.IsNullOrEmpty(l))
                         {
                             return false;
                         }
@@ -411,7 +411,7 @@ namespace RssDataProvider
             {
                 throw new CacheException("XPathHelper", "Node must be element type");
             }
-            if (e.Predicates == null || e.Predicates.E() <= 0)
+            if (e.Predicates == null || e.Predicates.Size() <= 0)
             {
                 m = e.Name;
             }
@@ -475,7 +475,7 @@ namespace RssDataProvider
             }
             else if (e.Kind == 0 && e.Name.Equals(b.UR()))
             {
-                if (e.Predicates == null || e.Predicates.E() <= 0)
+                if (e.Predicates == null || e.Predicates.Size() <= 0)
                 {
                     g = true;
                 }
@@ -503,9 +503,9 @@ namespace RssDataProvider
         private static bool MatchesPredicates(XmlReaderHandle b, string d, StringList<string> e)
         {
             int g = 0;
-            while (g < e.E())
+            while (g < e.Size())
             {
-                string[] k = SplitPredicate(e.M(g));
+                string[] k = SplitPredicate(e.Get(g));
                 string l = k[0];
                 string m = k[1];
                 if (l.Equals(m))
@@ -527,7 +527,7 @@ namespace RssDataProvider
                 g++;
             }
             b.US(d);
-            if (g >= e.E())
+            if (g >= e.Size())
             {
                 return true;
             }
@@ -578,7 +578,7 @@ namespace RssDataProvider
             string l;
             if (e.StartsWith("'") || e.StartsWith("\""))
             {
-                k = StringUtil.D(e, 1, e.Length - 1);
+                k = StringUtil.Substring(e, 1, e.Length - 1);
             }
             else if (e.StartsWith("@"))
             {
@@ -594,7 +594,7 @@ namespace RssDataProvider
             }
             if (g == null)
             {
-                if (!StringUtil2.XO(k))
+                if (!StringUtil2.IsNullOrEmpty(k))
                 {
                     return true;
                 }
@@ -607,7 +607,7 @@ namespace RssDataProvider
                 l = null;
                 if (g.StartsWith("'") || g.StartsWith("\""))
                 {
-                    l = StringUtil.D(g, 1, g.Length - 1);
+                    l = StringUtil.Substring(g, 1, g.Length - 1);
                 }
                 else if (g.StartsWith("@"))
                 {
@@ -622,7 +622,7 @@ namespace RssDataProvider
                     l = SelectSingleValue(b, d.EndsWith("/") ? d + g : d + "/" + g);
                 }
                 // An empty left value never matches, even when the right value is empty as well.
-                if (!StringUtil2.XO(k) && k.Equals(l))
+                if (!StringUtil2.IsNullOrEmpty(k) && k.Equals(l))
                 {
                     return true;
                 }
@@ -651,7 +651,7 @@ namespace RssDataProvider
             bool r;
             char t, v;
             StringList<XPathNode> x;
-            if (StringUtil2.XO(b))
+            if (StringUtil2.IsNullOrEmpty(b))
             {
                 x = null;
             }
@@ -701,7 +701,7 @@ namespace RssDataProvider
                                 }
                                 n.Append(v);
                             }
-                            if (StringUtil2.eK(n.ToString()))
+                            if (StringUtil2.IsWholeNumber(n.ToString()))
                             {
                                 g.Append('[').Append(n.ToString()).Append(']');
                             }
@@ -741,7 +741,7 @@ namespace RssDataProvider
         /// </summary>
         private static void AppendNode(StringList<XPathNode> b, XPathNode d)
         {
-            XPathNode e = b.E() > 0 ? b.k(b.E() - 1) : null;
+            XPathNode e = b.Size() > 0 ? b.Get(b.Size() - 1) : null;
             if (e != null && e.Kind == 1)
             {
                 throw new CacheException("XPathHelper", "@Attribute should at end of xpath.");
@@ -758,11 +758,11 @@ namespace RssDataProvider
             {
                 // ".." may not remove the empty-named root node, and there must be a step to
                 // remove.
-                if (b.E() < 1 || (b.E() == 1 && e.Kind == 0 && "".Equals(e.Name)))
+                if (b.Size() < 1 || (b.Size() == 1 && e.Kind == 0 && "".Equals(e.Name)))
                 {
                     throw new CacheException("XPathHelper", "Invalid XPath.");
                 }
-                b.o(b.E() - 1);
+                b.RemoveAt(b.Size() - 1);
             }
             else
             {
@@ -799,15 +799,15 @@ namespace RssDataProvider
                 {
                     e = false;
                 }
-                else if (!((b.Predicates == null) == (this.Predicates == null) && (b.Predicates == null || b.Predicates.E() == this.Predicates.E())))
+                else if (!((b.Predicates == null) == (this.Predicates == null) && (b.Predicates == null || b.Predicates.Size() == this.Predicates.Size())))
                 {
                     e = false;
                 }
-                else if (b.Predicates != null && b.Predicates.E() > 0)
+                else if (b.Predicates != null && b.Predicates.Size() > 0)
                 {
-                    for (d = 0; d < b.Predicates.E(); d++)
+                    for (d = 0; d < b.Predicates.Size(); d++)
                     {
-                        if (!b.Predicates.k(d).Equals(this.Predicates.k(d)))
+                        if (!b.Predicates.Get(d).Equals(this.Predicates.Get(d)))
                         {
                             return false;
                         }
@@ -850,60 +850,60 @@ namespace RssDataProvider
             {
                 // The connection object is always copied, overwriting any value on the operation.
                 b.Jl("connectionobject", e.CC("connectionobject"));
-                if (StringUtil2.XO(b.CC("OAuthVersion")) && !StringUtil2.XO(e.CC("OAuthVersion")))
+                if (StringUtil2.IsNullOrEmpty(b.CC("OAuthVersion")) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthVersion")))
                 {
                     b.Jl("OAuthVersion", e.CC("OAuthVersion"));
                 }
-                else if (StringUtil2.XO(b.CC("OAuthVersion")))
+                else if (StringUtil2.IsNullOrEmpty(b.CC("OAuthVersion")))
                 {
                     b.Jl("OAuthVersion", "1.0");
                 }
-                if (StringUtil2.XO(b.CC("OAuthAccessToken")) && !StringUtil2.XO(e.CC("OAuthAccessToken")))
+                if (StringUtil2.IsNullOrEmpty(b.CC("OAuthAccessToken")) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthAccessToken")))
                 {
                     b.Jl("OAuthAccessToken", e.CC("OAuthAccessToken"));
                 }
-                if (StringUtil2.XO(b.CC("OAuthRefreshToken")) && !StringUtil2.XO(e.CC("OAuthRefreshToken")))
+                if (StringUtil2.IsNullOrEmpty(b.CC("OAuthRefreshToken")) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthRefreshToken")))
                 {
                     b.Jl("OAuthRefreshToken", e.CC("OAuthRefreshToken"));
                 }
-                if (StringUtil2.XO(b.CC("OAuthAccessTokenSecret")) && !StringUtil2.XO(e.CC("OAuthAccessTokenSecret")))
+                if (StringUtil2.IsNullOrEmpty(b.CC("OAuthAccessTokenSecret")) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthAccessTokenSecret")))
                 {
                     b.Jl("OAuthAccessTokenSecret", e.CC("OAuthAccessTokenSecret"));
                 }
-                if (StringUtil2.XO(b.CC("OAuthClientId")) && !StringUtil2.XO(e.CC("OAuthClientId")))
+                if (StringUtil2.IsNullOrEmpty(b.CC("OAuthClientId")) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthClientId")))
                 {
                     b.Jl("OAuthClientId", e.CC("OAuthClientId"));
                 }
-                if (StringUtil2.XO(b.CC("OAuthClientSecret")) && !StringUtil2.XO(e.CC("OAuthClientSecret")))
+                if (StringUtil2.IsNullOrEmpty(b.CC("OAuthClientSecret")) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthClientSecret")))
                 {
                     b.Jl("OAuthClientSecret", e.CC("OAuthClientSecret"));
                 }
-                if (StringUtil2.XO(b.CC("CallbackUrl")) && !StringUtil2.XO(e.CC("CallbackUrl")))
+                if (StringUtil2.IsNullOrEmpty(b.CC("CallbackUrl")) && !StringUtil2.IsNullOrEmpty(e.CC("CallbackUrl")))
                 {
                     b.Jl("CallbackUrl", e.CC("CallbackUrl"));
                 }
-                if (StringUtil2.XO(b.CC("OAuthAuthorizationUrl")) && !StringUtil2.XO(e.CC("OAuthAuthorizationUrl")))
+                if (StringUtil2.IsNullOrEmpty(b.CC("OAuthAuthorizationUrl")) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthAuthorizationUrl")))
                 {
                     b.Jl("OAuthAuthorizationUrl", e.CC("OAuthAuthorizationUrl"));
                 }
-                if (StringUtil2.XO(b.CC("OAuthAccessTokenUrl")) && !StringUtil2.XO(e.CC("OAuthAccessTokenUrl")))
+                if (StringUtil2.IsNullOrEmpty(b.CC("OAuthAccessTokenUrl")) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthAccessTokenUrl")))
                 {
                     b.Jl("OAuthAccessTokenUrl", e.CC("OAuthAccessTokenUrl"));
                 }
-                if (StringUtil2.XO(b.CC("OAuthRefreshTokenUrl")) && !StringUtil2.XO(e.CC("OAuthRefreshTokenUrl")))
+                if (StringUtil2.IsNullOrEmpty(b.CC("OAuthRefreshTokenUrl")) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthRefreshTokenUrl")))
                 {
                     b.Jl("OAuthRefreshTokenUrl", e.CC("OAuthRefreshTokenUrl"));
                 }
-                if (StringUtil2.XO(b.CC("OAuthRequestTokenUrl")) && !StringUtil2.XO(e.CC("OAuthRequestTokenUrl")))
+                if (StringUtil2.IsNullOrEmpty(b.CC("OAuthRequestTokenUrl")) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthRequestTokenUrl")))
                 {
                     b.Jl("OAuthRequestTokenUrl", e.CC("OAuthRequestTokenUrl"));
                 }
-                if (!StringUtil2.XO(e.CC("OAuthParams")))
+                if (!StringUtil2.IsNullOrEmpty(e.CC("OAuthParams")))
                 {
                     // OAuthParams is a comma-separated list of name=value pairs. A pair with no
                     // '=' or with nothing after it throws. For example, "scope=read,state=x" sets
                     // OAuthParam:scope and OAuthParam:state.
-                    g = StringUtil2.HC(e.CC("OAuthParams"), ",");
+                    g = StringUtil2.Split(e.CC("OAuthParams"), false, ",");
                     for (h = 0; h < g.Length; h++)
                     {
                         if (g[h].IndexOf("=") == -1 || g[h].IndexOf("=") == g[h].Length - 1)
@@ -913,36 +913,36 @@ namespace RssDataProvider
                         i = g[h];
                         j = i.Substring(0, g[h].IndexOf("="));
                         k = i.Substring(g[h].IndexOf("=") + 1, g[h].Length - g[h].IndexOf("=") - 1);
-                        if (StringUtil2.XO(b.CC("OAuthParam:" + j)))
+                        if (StringUtil2.IsNullOrEmpty(b.CC("OAuthParam:" + j)))
                         {
                             b.Jl("OAuthParam:" + j, k);
                         }
                     }
                 }
                 l = b.CC("GrantType");
-                if (StringUtil2.XO(l) && !StringUtil2.XO(e.CC("OAuthGrantType")))
+                if (StringUtil2.IsNullOrEmpty(l) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthGrantType")))
                 {
                     // A grant type taken from the connection is stored in upper case.
                     l = e.CC("OAuthGrantType").ToUpper();
                     b.Jl("GrantType", l);
                 }
                 // User and password are copied only for the password grant.
-                if (!StringUtil2.XO(l) && StringUtil.P(l, "PASSWORD"))
+                if (!StringUtil2.IsNullOrEmpty(l) && StringUtil.EqualsIgnoreCase(l, "PASSWORD"))
                 {
-                    if (StringUtil2.XO(b.CC("user")) && !StringUtil2.XO(e.CC("User")))
+                    if (StringUtil2.IsNullOrEmpty(b.CC("user")) && !StringUtil2.IsNullOrEmpty(e.CC("User")))
                     {
                         b.Jl("user", e.CC("User"));
                     }
-                    if (StringUtil2.XO(b.CC("password")) && !StringUtil2.XO(e.CC("Password")))
+                    if (StringUtil2.IsNullOrEmpty(b.CC("password")) && !StringUtil2.IsNullOrEmpty(e.CC("Password")))
                     {
                         b.Jl("password", e.CC("Password"));
                     }
                 }
-                if (StringUtil2.XO(b.CC("otheroptions")) && !StringUtil2.XO(e.CC("OAuthOptions")))
+                if (StringUtil2.IsNullOrEmpty(b.CC("otheroptions")) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthOptions")))
                 {
                     b.Jl("otheroptions", e.CC("OAuthOptions"));
                 }
-                StringUtil2.wC(b, e);
+                StringUtil2.FillMissing(b, e);
             }
         }
     }
@@ -965,13 +965,13 @@ namespace RssDataProvider
             // connection values.
             d.CF(a.vU());
             OAuthSettingsCopier.CopyConnectionOptions(a, d);
-            if (StringUtil2.XO(d.CC("granttype")))
+            if (StringUtil2.IsNullOrEmpty(d.CC("granttype")))
             {
                 // The code grant is the default when no grant type is given.
                 d.Jl("granttype", "CODE");
             }
             OAuthSigner.a(d);
-            if (StringUtil2.XO(d.CC("OAuthAccessTokenUrl")))
+            if (StringUtil2.IsNullOrEmpty(d.CC("OAuthAccessTokenUrl")))
             {
                 throw new CacheException("OAuthOps", "The attribute OAuthAccessTokenUrl is required by GetAccessToken.");
             }
@@ -987,32 +987,32 @@ namespace RssDataProvider
             g = e.GetParameters();
             // Explicit OAuthParam:* inputs take precedence. A context parameter is added only when
             // its key is not already present.
-            h = StringUtil2.wO(d, "OAuthParam:*");
-            i = g.L();
-            while (i.Cd())
+            h = StringUtil2.GetPrefixedValues(d, "OAuthParam:*");
+            i = g.GetCursor();
+            while (i.MoveNext())
             {
                 if (h == null)
                 {
                     h = new ColumnMap();
                 }
-                j = i.CR();
+                j = i.GetCurrent();
                 if (!h.ContainsKey(j))
                 {
-                    h.Q(j, g.T(j));
+                    h.Put(j, g.Get(j));
                 }
             }
             e.SetParameters(h);
             k = e.GetGrantType();
             // For the client grant with no user and no other options, basic authentication is used
             // to request the token.
-            if (StringUtil.P(k, "client") && StringUtil2.XO(e.GetUser()) && StringUtil2.XO(e.GetOtherOptions()))
+            if (StringUtil.EqualsIgnoreCase(k, "client") && StringUtil2.IsNullOrEmpty(e.GetUser()) && StringUtil2.IsNullOrEmpty(e.GetOtherOptions()))
             {
                 e.SetOtherOptions("useBasicAuthToGetToken");
             }
             // AuthMode defaults to Web. Only App mode with a grant other than client uses the
             // interactive flow, which needs a process that has no current HTTP request.
-            l = StringUtil2.Cm(a.vI("AuthMode"), "Web").ToUpper();
-            if (l.Equals("APP") && !StringUtil.P(k, "client"))
+            l = StringUtil2.IfEmpty(a.vI("AuthMode"), "Web").ToUpper();
+            if (l.Equals("APP") && !StringUtil.EqualsIgnoreCase(k, "client"))
             {
                 if (IsHttpContextAvailable())
                 {
@@ -1024,31 +1024,31 @@ namespace RssDataProvider
             {
                 OAuthSigner.i(e, a, true, 0);
             }
-            if (!StringUtil2.XO(e.GetToken()))
+            if (!StringUtil2.IsNullOrEmpty(e.GetToken()))
             {
                 a.AC("OAuthAccessToken", e.GetToken());
             }
-            if (!StringUtil2.XO(e.GetTokenSecret()))
+            if (!StringUtil2.IsNullOrEmpty(e.GetTokenSecret()))
             {
                 a.AC("OAuthAccessTokenSecret", e.GetTokenSecret());
             }
-            n = e.GetParameters().L();
-            while (n.Cd())
+            n = e.GetParameters().GetCursor();
+            while (n.MoveNext())
             {
-                o = (string)n.CR();
+                o = (string)n.GetCurrent();
                 // expires_in and refresh_token are sent under their own output names. Every other
                 // server parameter is sent as OAuthParam:name.
-                if (StringUtil.P(o, "expires_in"))
+                if (StringUtil.EqualsIgnoreCase(o, "expires_in"))
                 {
-                    a.AC("ExpiresIn", (string)e.GetParameters().T(o));
+                    a.AC("ExpiresIn", (string)e.GetParameters().Get(o));
                 }
-                else if (StringUtil.P(o, "refresh_token"))
+                else if (StringUtil.EqualsIgnoreCase(o, "refresh_token"))
                 {
-                    a.AC("OAuthRefreshToken", (string)e.GetParameters().T(o));
+                    a.AC("OAuthRefreshToken", (string)e.GetParameters().Get(o));
                 }
                 else
                 {
-                    a.AC("OAuthParam:" + o, (string)e.GetParameters().T(o));
+                    a.AC("OAuthParam:" + o, (string)e.GetParameters().Get(o));
                 }
             }
             a.vt();

@@ -14,7 +14,7 @@ namespace RssDataProvider
 			lock (locker)
 			{
 				handle = makeHandle();
-				HandleMap.Q(handle, writer);
+				HandleMap.Put(handle, writer);
 			}
 
 			return handle;
@@ -29,7 +29,7 @@ namespace RssDataProvider
 			tempBool = handle != null && HandleMap.ContainsKey(handle);
 			if (tempBool)
 			{
-				object o = HandleMap.T(handle);
+				object o = HandleMap.Get(handle);
 
 				tempBool = o is XmlWriterHandle;
 				if (tempBool)
@@ -56,7 +56,7 @@ namespace RssDataProvider
 			XmlReaderHandle reader;
 			bool tempBool;
 
-			tempBool = StringUtil2.XO(handle);
+			tempBool = StringUtil2.IsNullOrEmpty(handle);
 			if (!tempBool)
 			{
 				xmlObj = getObjectFor(handle);
@@ -84,7 +84,7 @@ namespace RssDataProvider
 			XmlWriterHandle writer;
 			bool tempBool;
 
-			tempBool = StringUtil2.XO(handle);
+			tempBool = StringUtil2.IsNullOrEmpty(handle);
 			if (!tempBool)
 			{
 				xmlObj = getObjectFor(handle);
@@ -113,7 +113,7 @@ namespace RssDataProvider
 			object retXml;
 			bool tempBool;
 
-			tempBool = StringUtil2.XO(uri);
+			tempBool = StringUtil2.IsNullOrEmpty(uri);
 			if (!tempBool)
 			{
 				try
@@ -125,7 +125,7 @@ namespace RssDataProvider
 				} catch (System.Exception x)
 				{
 					throw new RequestException(
-						"Opening the XML file failed. " + StringUtil2.Ag(x));
+						"Opening the XML file failed. " + StringUtil2.GetMessage(x));
 				}
 			}
 			else
@@ -140,7 +140,7 @@ namespace RssDataProvider
 
 		private static object ExecuteXmlOp(ConfigSource p, int mode, string uri)
 		{
-			bool preservewhitespace = StringUtil2.Cn(p.vI("preservewhitespace"), false);
+			bool preservewhitespace = StringUtil2.ToBoolean(p.vI("preservewhitespace"), false);
 
 			if (mode == 1) //Read
 			{
@@ -154,7 +154,7 @@ namespace RssDataProvider
 			{
 				XmlWriterHandle writer;
 				writer = new XmlWriterHandle();
-				writer.SetStream(StringUtil2.f(p, uri, true));
+				writer.SetStream(StringUtil2.OpenOutput(p, uri, true));
 				return writer;
 			}
 			else if (mode == 3) // Append
@@ -206,7 +206,7 @@ namespace RssDataProvider
 				tempBool = handle != null && HandleMap.ContainsKey(handle);
 				if (tempBool)
 				{
-					return HandleMap.T(handle);
+					return HandleMap.Get(handle);
 				}
 				else
 				{
@@ -229,7 +229,7 @@ namespace RssDataProvider
 				throw new RequestException("Reader must be set");
 			}
 
-			tempBool = !StringUtil2.XO(xpath);
+			tempBool = !StringUtil2.IsNullOrEmpty(xpath);
 			if (!tempBool)
 			{
 				throw new RequestException("Invalid XPath.");
@@ -266,11 +266,11 @@ namespace RssDataProvider
 			tempBool = !(tVal);
 			if (!tempBool)
 			{
-				for (int i = 0; i < names.E(); i++)
+				for (int i = 0; i < names.Size(); i++)
 				{
-					string name = names.M(i);
-					string value = i < values.E() ? values.M(i) : null;
-					string ns = i < namespaces.E() ? namespaces.M(i) : null;
+					string name = names.Get(i);
+					string value = i < values.Size() ? values.Get(i) : null;
+					string ns = i < namespaces.Size() ? namespaces.Get(i) : null;
 
 					tempBool = (opType == 1);
 					if (tempBool)
@@ -303,7 +303,7 @@ namespace RssDataProvider
 					}
 				}
 
-				tempBool = opType == 2 && names.E() <= 0;
+				tempBool = opType == 2 && names.Size() <= 0;
 				if (tempBool)
 				{
 					writer.EndElement();
@@ -311,9 +311,9 @@ namespace RssDataProvider
 			}
 			else
 			{
-				for (int i = 0; i < values.E(); i++)
+				for (int i = 0; i < values.Size(); i++)
 				{
-					string value = values.M(i);
+					string value = values.Get(i);
 
 					tempBool = opType == (4);
 					if (tempBool)

@@ -20,16 +20,16 @@ return info;
 }
 public void Execute(ConfigSource source)
 {
-bool recurse=StringUtil2.Cn(source.vI("recursenodes"),false);
+bool recurse=StringUtil2.ToBoolean(source.vI("recursenodes"),false);
 string xpath=source.vI("xpath");
-if(!StringUtil2.XO(xpath))xpath=xpath.Trim();
+if(!StringUtil2.IsNullOrEmpty(xpath))xpath=xpath.Trim();
 string handle=source.vI("handle");
-if(!StringUtil2.XO(handle))
+if(!StringUtil2.IsNullOrEmpty(handle))
 {
 StringList<string> paths=XPathHelper.SelectNodes(XmlHandles.GetReader(source,handle),xpath,recurse);
-for(var i=0;i<paths.E();i++)
+for(var i=0;i<paths.Size();i++)
 {
-source.AC("xpath",paths.M(i));
+source.AC("xpath",paths.Get(i));
 source.vt();
 }
 }
@@ -39,7 +39,7 @@ object previous=source.CX("_xml");
 XmlReaderHandle reader=(XmlReaderHandle)(previous);
 string uri=source.vI("uri");
 string text=source.vI("text");
-if(!StringUtil2.XO(uri))
+if(!StringUtil2.IsNullOrEmpty(uri))
 {
 if(reader==null || !reader.MatchesUri(uri))
 {
@@ -47,7 +47,7 @@ handle=XmlHandles.RegisterHandle(1,uri,source.vI("schemafile"),source);
 reader=XmlHandles.GetReader(source,handle);
 }
 }
-else if(!StringUtil2.XO(text))
+else if(!StringUtil2.IsNullOrEmpty(text))
 {
 if(reader==null || !reader.MatchesUri(text))
 {
@@ -64,10 +64,10 @@ StringList<string> paths=XPathHelper.SelectNodes(reader,xpath,recurse);
 source.AU("_xml",reader);
 try
 {
-for(int i=0;i<paths.E();i++)
+for(int i=0;i<paths.Size();i++)
 {
-reader.SetCurrentBaseUri(paths.M(i));
-source.AC("xpath",paths.M(i));
+reader.SetCurrentBaseUri(paths.Get(i));
+source.AC("xpath",paths.Get(i));
 source.AC("xname",reader.GetCurrentName());
 source.vt();
 if(basePath!=null)
@@ -187,86 +187,86 @@ return info;
 public void Execute(ConfigSource source)
 {
 Request=source;
-if(StringUtil2.CQ(source.vI("parsedata"),true))
+if(StringUtil2.ToBoolean(source.vI("parsedata"),true))
 {
 PushResponseHeaders=source.vS("pushresponseheader")>0;
-PushRowsNext=StringUtil2.CQ(source.vI("pushrowsnext"),false);
-this.Limit=StringUtil2.Cv(source.vI("Limit"),0);
-int i=StringUtil2.Cv(source.vI("PageSize"),1000);
+PushRowsNext=StringUtil2.ToBoolean(source.vI("pushrowsnext"),false);
+this.Limit=StringUtil2.ToInt(source.vI("Limit"),0);
+int i=StringUtil2.ToInt(source.vI("PageSize"),1000);
 if(this.Limit>0 && this.Limit<i)
 i=this.Limit;
-encodingMode=StringUtil2.Cm(source.vI("decoding"),"NONE").ToUpper();
-if(StringUtil.P(encodingMode,"NONE"))
+encodingMode=StringUtil2.IfEmpty(source.vI("decoding"),"NONE").ToUpper();
+if(StringUtil.EqualsIgnoreCase(encodingMode,"NONE"))
 decodeContent=true;
 else
 decodeContent=false;
 Handler=new DataPusher(source);
 Handler.Rl(this);
 Handler.RF(i);
-Handler.b(StringUtil2.CQ(source.vI("usevectoritems"),false));
-Handler.x(StringUtil2.Cm(source.vI("pushprefix"),""));
-Handler.o(StringUtil2.CQ(source.vI("outputprefix"),false));
-Handler.Rn(StringUtil2.CQ(source.vI("pushrepeatelementorder"),false));
-Handler.Rb(StringUtil2.CQ(source.vI("pushrowifmissingsubrepeat"),true));
+Handler.b(StringUtil2.ToBoolean(source.vI("usevectoritems"),false));
+Handler.x(StringUtil2.IfEmpty(source.vI("pushprefix"),""));
+Handler.o(StringUtil2.ToBoolean(source.vI("outputprefix"),false));
+Handler.Rn(StringUtil2.ToBoolean(source.vI("pushrepeatelementorder"),false));
+Handler.Rb(StringUtil2.ToBoolean(source.vI("pushrowifmissingsubrepeat"),true));
 ColumnMap elementMap=new ColumnMap();
 if(source.vS("elementmappath")!=source.vS("elementmapname"))
 throw new CacheException("XMLGetOps","You must specify an elementmappath for each elementmapname, and vice versa.");
 for(i=0;i<source.vU().CB("elementmappath");i++)
-elementMap.Q(source.Av("elementmappath",i),source.Av("elementmapname",i));
+elementMap.Put(source.Av("elementmappath",i),source.Av("elementmapname",i));
 ColumnMap arrayMap=new ColumnMap();
 if(source.vS("elementarraymappath")!=source.vS("elementarraymapname"))
 throw new CacheException("XMLGetOps","You must specify an elementarraymappath for each elementarraymapname, and vice versa.");
 for(i=0;i<source.vS("elementarraymappath");i++)
-arrayMap.Q(source.Av("elementarraymappath",i),source.Av("elementarraymapname",i));
+arrayMap.Put(source.Av("elementarraymappath",i),source.Av("elementarraymapname",i));
 Handler.RM(arrayMap);
 AggregateMap=new ColumnMap();
 if(source.vS("aggregatepath")!=source.vS("aggregatename"))
 throw new CacheException("XMLGetOps","You must specify an aggregatepath for each aggregatename, and vice versa.");
 for(i=0;i<source.vS("aggregatepath");i++)
-AggregateMap.Q(source.Av("aggregatepath",i),source.Av("aggregatename",i));
+AggregateMap.Put(source.Av("aggregatepath",i),source.Av("aggregatename",i));
 Handler.RR(AggregateMap);
-Handler.RH(StringUtil2.Cm(source.vI("aggregateformat"),DataPusher.F));
+Handler.RH(StringUtil2.IfEmpty(source.vI("aggregateformat"),DataPusher.F));
 ColumnMap delimitedMap=new ColumnMap();
 if(source.vS("delimitedpath")!=source.vS("delimitedname"))
 throw new CacheException("XMLGetOps","You must specify a delimitedpath for each delimitedname, and vice versa.");
 for(i=0;i<source.vS("delimitedpath");i++)
-delimitedMap.Q(source.Av("delimitedpath",i),source.Av("delimitedname",i));
+delimitedMap.Put(source.Av("delimitedpath",i),source.Av("delimitedname",i));
 Handler.RK(delimitedMap);
-Handler.RJ(StringUtil2.Cm(source.vI("fielddelimiter"),","));
+Handler.RJ(StringUtil2.IfEmpty(source.vI("fielddelimiter"),","));
 SplitAggregates=new TypeMap<string,string>();
 if(source.vS("splitaggregatepath")!=source.vS("splitaggregatename"))
 throw new CacheException("XMLGetOps","You must specify a splitaggregatepath for each splitaggregatename, and vice versa.");
 for(i=0;i<source.vS("splitaggregatepath");i++)
 {
 if(!SplitAggregates.ContainsKey(source.Av("splitaggregatepath",i)))
-SplitAggregates.b(source.Av("splitaggregatepath",i),source.Av("splitaggregatename",i));
+SplitAggregates.Put(source.Av("splitaggregatepath",i),source.Av("splitaggregatename",i));
 }
-if(!StringUtil2.XO(source.vI("resultcodexpath")))
-elementMap.Q(source.vI("resultcodexpath"),"resultcodexpath");
-if(!StringUtil2.XO(source.vI("resultsuccesscode")))
-elementMap.Q(source.vI("resultsuccesscode"),"resultsuccesscode");
-if(!StringUtil2.XO(source.vI("")))
-elementMap.Q(source.vI(""),"errormsgxpath");
+if(!StringUtil2.IsNullOrEmpty(source.vI("resultcodexpath")))
+elementMap.Put(source.vI("resultcodexpath"),"resultcodexpath");
+if(!StringUtil2.IsNullOrEmpty(source.vI("resultsuccesscode")))
+elementMap.Put(source.vI("resultsuccesscode"),"resultsuccesscode");
+if(!StringUtil2.IsNullOrEmpty(source.vI("")))
+elementMap.Put(source.vI(""),"errormsgxpath");
 ItemList<string> repeatElements=new ItemList<string>();
 for(i=0;i<source.vU().CB("repeatelement");i++)
 repeatElements.Add(source.Av("repeatelement",i));
-Handler.c(StringUtil2.CQ(source.vI("indexparentnodes"),true));
+Handler.c(StringUtil2.ToBoolean(source.vI("indexparentnodes"),true));
 ItemList<string> subRepeatElements=new ItemList<string>();
 for(i=0;i<source.vU().CB("subrepeatelement");i++)
 subRepeatElements.Add(source.Av("subrepeatelement",i));
 Handler.s(subRepeatElements);
 
-Handler.T(elementMap,repeatElements,StringUtil2.CQ(source.vI("getallrepeatelementtags"),true));
+Handler.T(elementMap,repeatElements,StringUtil2.ToBoolean(source.vI("getallrepeatelementtags"),true));
 ExecuteRequest(source);
 if(LastError!=null)
 throw LastError;
 if(Handler.G().ContainsKey("resultcodexpath"))
 {
-if(!Handler.G().h("resultcodexpath").M(0).ToLower().Equals(source.vI("resultsuccesscode").ToLower()))
-throw new CacheException("XMLGetOps",Handler.G().h("").M(0));
+if(!Handler.G().Get("resultcodexpath").Get(0).ToLower().Equals(source.vI("resultsuccesscode").ToLower()))
+throw new CacheException("XMLGetOps",Handler.G().Get("").Get(0));
 }
 else if(Handler.G().ContainsKey("errormsgxpath"))
-throw new CacheException("XMLGetOps",Handler.G().h("").M(0));
+throw new CacheException("XMLGetOps",Handler.G().Get("").Get(0));
 }
 else
 this.ExecuteRequest(source);
@@ -283,9 +283,9 @@ if(this.Limit>0 && RowCount>this.Limit)
 Cancel();
 return;
 }
-bool useVector=StringUtil2.CQ(Request.vI("usevectoritems"),false);
+bool useVector=StringUtil2.ToBoolean(Request.vI("usevectoritems"),false);
 if(PushRowsNext)
-item.Jn("rows@next",StringUtil2.Xe(RowCount));
+item.Jn("rows@next",StringUtil2.FromInt(RowCount));
 ConfigReader row=Request.vp();
 row.CU(useVector);
 row.Cd("*");
@@ -295,13 +295,13 @@ if(base.HttpConnection!=null && PushResponseHeaders)
 for(int i=0;i<Request.vS("pushresponseheader");i++)
 {
 string header=Request.Av("pushresponseheader",i).ToLower();
-row.Jl("header:"+header,(string)base.HttpConnection.G().T(header));
+row.Jl("header:"+header,(string)base.HttpConnection.G().Get(header));
 }
 }
 int aggregateCount=Request.vS("aggregatename");
 for(int i=0;i<aggregateCount;i++)
 {
-string name=StringUtil2.Cm(Request.Av("aggregatename",i),"").ToLower();
+string name=StringUtil2.IfEmpty(Request.Av("aggregatename",i),"").ToLower();
 bool found=false;
 int index=-1;
 if(useVector)
@@ -319,23 +319,23 @@ TextBuilder builder=new TextBuilder();
 int valueCount=useVector?row.CB(index):row.CB(name);
 for(int j=0;j<valueCount;j++)
 {
-if(builder.s()>0)
-builder.Be("\r\n");
+if(builder.Length()>0)
+builder.Append("\r\n");
 if(useVector)
-builder.Be(row.JO(index,j));
+builder.Append(row.JO(index,j));
 else
-builder.Be(row.JO(name,j));
+builder.Append(row.JO(name,j));
 string key=aggregateName+"["+j+"]";
 if(SplitAggregates.ContainsKey(key))
 {
 if(useVector)
-row.Jl(SplitAggregates.h(key),row.JO(index,j));
+row.Jl(SplitAggregates.Get(key),row.JO(index,j));
 else
-row.Jl(SplitAggregates.h(key),row.JO(name,j));
+row.Jl(SplitAggregates.Get(key),row.JO(name,j));
 }
 }
 if(SplitAggregates.ContainsKey(aggregateName))
-row.Jl(SplitAggregates.h(aggregateName),builder.ToString());
+row.Jl(SplitAggregates.Get(aggregateName),builder.ToString());
 }
 Request.vt();
 }
@@ -359,14 +359,14 @@ public void Execute(ConfigSource source)
 string uri=source.vI("uri");
 string text=source.vI("text");
 string handle=null;
-if(StringUtil2.XO(uri) && StringUtil2.XO(text))
+if(StringUtil2.IsNullOrEmpty(uri) && StringUtil2.IsNullOrEmpty(text))
 throw new CacheException("Open","URI or Text must be supplied.");
-if(!StringUtil2.XO(uri))
+if(!StringUtil2.IsNullOrEmpty(uri))
 {
 int mode=source.vI("mode").Equals("READ")?1:2;
 handle=XmlHandles.RegisterHandle(mode,source.vI("uri"),source.vI("schemafile"),source);
 }
-else if(!StringUtil2.XO(text))
+else if(!StringUtil2.IsNullOrEmpty(text))
 handle=XmlHandles.RegisterHandle(3,text,source.vI("schemafile"),source);
 source.AC("handle",handle);
 source.vt();
@@ -388,12 +388,12 @@ return info;
 public void Execute(ConfigSource source)
 {
 string handle=null;
-bool recurse=StringUtil2.Cn(source.vI("recursenodes"),false);
+bool recurse=StringUtil2.ToBoolean(source.vI("recursenodes"),false);
 object previous=source.CX("_xml");
 XmlReaderHandle reader=(XmlReaderHandle)(previous);
 string uri=source.vI("uri");
 string text=source.vI("text");
-if(!StringUtil2.XO(uri))
+if(!StringUtil2.IsNullOrEmpty(uri))
 {
 if(reader==null || !reader.MatchesUri(uri))
 {
@@ -410,7 +410,7 @@ reader=XmlHandles.GetReader(source,handle);
 }
 }
 }
-else if(!StringUtil2.XO(text))
+else if(!StringUtil2.IsNullOrEmpty(text))
 {
 if(reader==null || !reader.MatchesUri(text))
 {
@@ -436,10 +436,10 @@ StringList<string> paths=XPathHelper.SelectNodes(reader,source.vI("xpath"),recur
 source.AU("_xml",reader);
 try
 {
-for(int i=0;i<paths.E();i++)
+for(int i=0;i<paths.Size();i++)
 {
-reader.SetCurrentBaseUri(paths.M(i));
-source.AC("xpath",paths.M(i));
+reader.SetCurrentBaseUri(paths.Get(i));
+source.AC("xpath",paths.Get(i));
 source.AC("xname",reader.GetCurrentName());
 source.vt();
 if(basePath!=null)
@@ -462,11 +462,11 @@ XmlHandles.CloseHandle(handle);
 static XmlSegmentStreamer CreateStreamer(ConfigSource source,string uri)
 {
 string xpath=source.vI("xpath");
-if(!StringUtil2.XO(xpath) && xpath[0]=='/' && xpath.LastIndexOf('/')>1 && xpath.IndexOf('[')<0 && xpath.IndexOf('@')<0)
+if(!StringUtil2.IsNullOrEmpty(xpath) && xpath[0]=='/' && xpath.LastIndexOf('/')>1 && xpath.IndexOf('[')<0 && xpath.IndexOf('@')<0)
 {
-string[] parts=StringUtil2.tY(StringUtil.o(xpath,1),true,'/');
+string[] parts=StringUtil2.Split(StringUtil.Substring(xpath,1),true,'/');
 if(parts!=null && parts.Length>1)
-return new XmlSegmentStreamer(uri,StringUtil2.Cn(source.vI("preservewhitespace"),false),parts);
+return new XmlSegmentStreamer(uri,StringUtil2.ToBoolean(source.vI("preservewhitespace"),false),parts);
 }
 return null;
 }
@@ -802,16 +802,16 @@ public XmlDocument(string uri,bool preserveWhitespace)
 DocumentUri=uri;
 SetIgnoreComments(true);
 this.ReadSetting("ResolveXPathOnSet=False");
-this.ReadSetting("PreserveWhitespace="+StringUtil2.Xm(preserveWhitespace));
+this.ReadSetting("PreserveWhitespace="+StringUtil2.FromBool(preserveWhitespace));
 }
 public string FindChildByName(string name)
 {
-if(!StringUtil2.XO(name))
+if(!StringUtil2.IsNullOrEmpty(name))
 {
 int count=this.GetChildCount();
 for(int index=0;index<count;index++)
 {
-if(StringUtil.P(name,this.GetChildName(index)))
+if(StringUtil.EqualsIgnoreCase(name,this.GetChildName(index)))
 return GetChildNamespace(index);
 }
 }
@@ -876,10 +876,10 @@ public override void OnElementEnd(string namespaceUri,string prefix,string name,
 {
 if(IsTargetPath())
 {
-pathBuilder.w(0);
-pathBuilder.Be('/');
+pathBuilder.SetLength(0);
+pathBuilder.Append('/');
 for(int i=0;i<pathParts.Length;i++)
-pathBuilder.Be('[').Be(positions[i]).Be("]/");
+pathBuilder.Append('[').Append(positions[i]).Append("]/");
 string path=pathBuilder.ToString();
 SetCurrentBaseUri(path);
 try
@@ -890,7 +890,7 @@ source.vt();
 }
 catch(System.Exception ex)
 {
-throw new System.Exception(StringUtil2.Ag(ex));
+throw new System.Exception(StringUtil2.GetMessage(ex));
 }
 finally
 {

@@ -84,14 +84,14 @@ namespace RssDataProvider
 			 reader.ReadSetting("StringProcessingOptions=1");
 			 reader.ReadSetting("DisableEvalEntityEvent=True");
 			 reader.ReadSetting("PreserveWhitespace=" + preserveWhitespace);
-			 if (inputPath.k() == 0)
+			 if (inputPath.Size() == 0)
 			 {
 				xpath.Add("/");
 				handledBefore = true;
 			 }
 			 else
 			 {
-				RowEnumerator<string> it = inputPath.u();
+				RowEnumerator<string> it = inputPath.GetRowEnumerator();
 				try
 				{
 					while (it.MoveNext())
@@ -125,10 +125,10 @@ namespace RssDataProvider
 				}
 			 }
 			 xml.h();
-			 xpath_dsn.w(0);
+			 xpath_dsn.SetLength(0);
 			 xpstack_start = new int[64];
 			 xpstack_idx = -1;
-			 lookForFlattenRecords = jsdn != null && jsdn.b() > 0;
+			 lookForFlattenRecords = jsdn != null && jsdn.Count > 0;
 			 lookAheads = repeatLookAheads != null && repeatLookAheads.T() > 0;
 		}
 
@@ -166,19 +166,19 @@ namespace RssDataProvider
 		 {
 			 // jsdn maps normalized column paths to column names.
 			 jsdn = NormalizeKeys(inf, lowerCaseValues, compactPath);
-			 lookForFlattenRecords = inf != null && inf.b() > 0;
+			 lookForFlattenRecords = inf != null && inf.Count > 0;
 			 if (lookForFlattenRecords)
 			 {
-				 ClaimEnumerator it = jsdn.L();
-				 while (it.Cd())
+				 ClaimEnumerator it = jsdn.GetKeyEnumerator();
+				 while (it.MoveNext())
 				 {
-					string temp = (string)it.CR();
+					string temp = (string)it.GetCurrent();
 					// Only an "[@" in the last step marks an attribute filter; the element path in
 					// front of it is kept in m_AttributesToFlatten.
 					if (temp.Contains("[@"))
 					{
 						 int at = temp.LastIndexOf('/');
-						 int atat = StringHelper.o(temp, at).IndexOf("[@");
+						 int atat = StringHelper.Substring(temp, at).IndexOf("[@");
 						 if (atat > 0)
 						 {
 							checkAttributes = true;
@@ -186,7 +186,7 @@ namespace RssDataProvider
 							{
 								m_AttributesToFlatten = new ClaimCollection();
 							}
-							m_AttributesToFlatten.Q(StringHelper.D(temp, 0, at + atat), "");
+							m_AttributesToFlatten.Put(StringHelper.Substring(temp, 0, at + atat), "");
 						 }
 					}
 				 }
@@ -216,7 +216,7 @@ namespace RssDataProvider
 			 }
 			 try
 			 {
-				xmlstr_path.Be(nodeName);
+				xmlstr_path.Append(nodeName);
 			 }
 			 catch (Exception ex)
 			 {
@@ -232,10 +232,10 @@ namespace RssDataProvider
 			 }
 			 // Text seen before a child starts belongs to the parent. It is parked in
 			 // xmlstr_append and restored when the child closes.
-			 if (xmlstr_path.s() > 0)
+			 if (xmlstr_path.Length() > 0)
 			 {
 				 xmlstr_append = xmlstr_path.ToString();
-				 xmlstr_path.w(0);
+				 xmlstr_path.SetLength(0);
 				flattenOutput = false;
 			 }
 			 flattenOutput = flatten;
@@ -249,7 +249,7 @@ namespace RssDataProvider
 				int colonIdx = nodeName.IndexOf(':');
 				if (colonIdx > 0)
 				{
-					rfek = StringHelper.o(nodeName, colonIdx + 1);
+					rfek = StringHelper.Substring(nodeName, colonIdx + 1);
 				}
 				else
 				{
@@ -264,14 +264,14 @@ namespace RssDataProvider
 
 					if (fek_ftsr.Contains(m_Node) == false)
 					{
-						fek_ftsr.Q(m_Node, "");
+						fek_ftsr.Put(m_Node, "");
 					}
 					// Inside a wildcard repeat, the concrete child path (protector replaced by the
 					// node name) is marked as seen as well.
 					if (lookAheads && xml.o().Equals(m_Node) && m_Node.EndsWith("/" + XmlStreamBase.keyPeriodProtector))
 					{
-						 elementPath = StringHelper.D(m_Node, 0, m_Node.Length - 1) + m_Node_Under_Consideration;
-						 fek_ftsr.Q(elementPath, "");
+						 elementPath = StringHelper.Substring(m_Node, 0, m_Node.Length - 1) + m_Node_Under_Consideration;
+						 fek_ftsr.Put(elementPath, "");
 					}
 				 }
 				 else
@@ -282,7 +282,7 @@ namespace RssDataProvider
 					}
 				 }
 
-				if (handledBefore && xml.u() == false && xpath_dsn.s() == 0)
+				if (handledBefore && xml.u() == false && xpath_dsn.Length() == 0)
 				{
 					xml.i("/");
 				}
@@ -294,7 +294,7 @@ namespace RssDataProvider
 				if (lookAheads)
 				{
 					 string search_rfek = FindRepeatPath(elementPath);
-					if (!JsonText.XO(search_rfek))
+					if (!JsonText.IsNullOrEmpty(search_rfek))
 					{
 						if (xml.o().Equals(search_rfek) == false)
 						{
@@ -306,14 +306,14 @@ namespace RssDataProvider
 
 								for (int i = 0;i < stackOfOuterNodes.Count();++i)
 								{
-									appendPath.Be("/").Be(stackOfOuterNodes.GetName(i));
+									appendPath.Append("/").Append(stackOfOuterNodes.GetName(i));
 								}
 
 								xml.q(search_rfek + "[_repeatpath]", "_repeatpath", appendPath.ToString());
-								xml.q(search_rfek + "[_wildcardrepeatpath]", "_wildcardrepeatpath", JsonText.tH(search_rfek, "%", "*"));
+								xml.q(search_rfek + "[_wildcardrepeatpath]", "_wildcardrepeatpath", JsonText.Replace(search_rfek, "%", "*"));
 							}
-							xpath_dsn.w(0);
-							xpath_dsn.Be(search_rfek);
+							xpath_dsn.SetLength(0);
+							xpath_dsn.Append(search_rfek);
 							 int idx = -1;
 							xpstack_idx = -1;
 							// Rebuilds the path stack offsets from every '/' in the repeat path,
@@ -371,7 +371,7 @@ namespace RssDataProvider
 			 }
 			 if (nodeName.IndexOf(':') > 0)
 			 {
-				rfek = StringHelper.o(nodeName, nodeName.IndexOf(':') + 1);
+				rfek = StringHelper.Substring(nodeName, nodeName.IndexOf(':') + 1);
 			 }
 			 else
 			 {
@@ -411,7 +411,7 @@ namespace RssDataProvider
 						FlushRecords();
 					}
 					flattenOutput = false;
-					xmlstr_path.w(0);
+					xmlstr_path.SetLength(0);
 					stackOfOuterNodes.Pop();
 					this.PopPath();
 					return;
@@ -423,7 +423,7 @@ namespace RssDataProvider
 			 }
 			 else if (lookAheads && path.EndsWith("/" + keyPeriodProtector) == true)
 			 {
-				if (fek_ftsr.ContainsKey(StringHelper.D(path, 0, path.Length - 1) + rfek) == true)
+				if (fek_ftsr.ContainsKey(StringHelper.Substring(path, 0, path.Length - 1) + rfek) == true)
 				{
 					stackOfOuterNodes.Pop();
 					this.PopPath();
@@ -449,10 +449,10 @@ namespace RssDataProvider
 				this.error = ex;
 			 }
 			 flattenOutput = false;
-			 xmlstr_path.w(0);
+			 xmlstr_path.SetLength(0);
 			 if (this.xmlstr_append != null)
 			 {
-				xmlstr_path.Be(xmlstr_append);
+				xmlstr_path.Append(xmlstr_append);
 				this.xmlstr_append = null;
 			 }
 			 stackOfOuterNodes.Pop();
@@ -465,7 +465,7 @@ namespace RssDataProvider
 			 {
 				return;
 			 }
-			 xmlstr_path.Be(value);
+			 xmlstr_path.Append(value);
 		}
 
 		public  void mB(string id)
@@ -538,19 +538,19 @@ namespace RssDataProvider
 		{
 			string full = xpath_dsn.ToString();
 			// The first value at m_SiteXPath is held as the namespace for paging.
-			if (!xmlns_done && !JsonText.XO(m_SiteXPath) && m_SiteXPath.Equals(full))
+			if (!xmlns_done && !JsonText.IsNullOrEmpty(m_SiteXPath) && m_SiteXPath.Equals(full))
 			{
 				m_MostRecentNS = xmlstr_path.ToString();
 			}
 			if (lookForFlattenRecords && jsdn.ContainsKey(full))
 			{
-				xml.q(full, (string)jsdn.T(full), flattenOutput ? null : xmlstr_path.ToString());
+				xml.q(full, (string)jsdn.Get(full), flattenOutput ? null : xmlstr_path.ToString());
 			}
 			else if (includeNulls && !exact && xml.u())
 			{
 				 if (lookAheads && repeatLookAheads.Contains(full) && full.EndsWith("/" + XmlStreamBase.keyPeriodProtector))
 				 {
-					 full = StringHelper.D(full, 0, full.Length - 1) + keyname;
+					 full = StringHelper.Substring(full, 0, full.Length - 1) + keyname;
 				 }
 				xml.u(full, xmlstr_path.ToString());
 			}
@@ -566,7 +566,7 @@ namespace RssDataProvider
 			string attrName = null;
 			if (lookForFlattenRecords && jsdn.ContainsKey(path))
 			{
-				xml.q(path, (string)jsdn.T(path), val);
+				xml.q(path, (string)jsdn.Get(path), val);
 			}
 			else if (includeNulls && !exact && xml.u())
 			{
@@ -576,7 +576,7 @@ namespace RssDataProvider
 				 	{
 						attrName = name;
 					}
-					path = JsonText.tH(path, XmlStreamBase.keyPeriodProtector, "");
+					path = JsonText.Replace(path, XmlStreamBase.keyPeriodProtector, "");
 				 }
 				xml.q(path, attrName, val);
 			}
@@ -588,8 +588,8 @@ namespace RssDataProvider
 		protected internal  void PushPath(string _tagName)
 		{
 			xpstack_idx++;
-			xpstack_start[xpstack_idx] = xpath_dsn.s();
-			xpath_dsn.Be(_tagName);
+			xpstack_start[xpstack_idx] = xpath_dsn.Length();
+			xpath_dsn.Append(_tagName);
 
 		}
 
@@ -599,7 +599,7 @@ namespace RssDataProvider
 			{
 				return;
 			}
-			xpath_dsn.w(xpstack_start[xpstack_idx]);
+			xpath_dsn.SetLength(xpstack_start[xpstack_idx]);
 			xpstack_idx--;
 		}
 
@@ -631,10 +631,10 @@ namespace RssDataProvider
 		 /// </summary>
 		 protected internal  void RegisterPageProvider()
 		 {
-			if (!xmlns_done && !JsonText.XO(m_MostRecentNS))
+			if (!xmlns_done && !JsonText.IsNullOrEmpty(m_MostRecentNS))
 			{
 				IAliasRegistry fo = (IAliasRegistry)sink.CX("PAGEPROVIDER");
-				fo.Register(JsonText.HL(m_NameSpace, m_MostRecentNS));
+				fo.Register(JsonText.NamespaceAlias(m_NameSpace, m_MostRecentNS));
 				xmlns_done = true;
 			}
 		 }
@@ -661,15 +661,15 @@ namespace RssDataProvider
 			 string msg;
 			 if (xpath_wt.ContainsKey(val_to_check))
 			 {
-				 msg = (string)xpath_wt.T(val_to_check);
+				 msg = (string)xpath_wt.Get(val_to_check);
 			 }
 			 else
 			 {
 				 for (int i = 0;i < repeatLookAheads.T();i++)
 				 {
-					if (JsonText.wH((string)repeatLookAheads.i(i), val_to_check) && (((string)repeatLookAheads.i(i)).EndsWith(keyPeriodProtector) == false || SameDepth(val_to_check,(string)repeatLookAheads.i(i))))
+					if (JsonText.MatchesPattern((string)repeatLookAheads.i(i), val_to_check) && (((string)repeatLookAheads.i(i)).EndsWith(keyPeriodProtector) == false || SameDepth(val_to_check,(string)repeatLookAheads.i(i))))
 					{
-						xpath_wt.Q(val_to_check, repeatLookAheads.i(i));
+						xpath_wt.Put(val_to_check, repeatLookAheads.i(i));
 						 return (string)repeatLookAheads.i(i);
 					}
 				 }

@@ -24,7 +24,7 @@ namespace RssDataProvider
 				}
 				else
 				{
-					throw new FtpException("JSON parsing error.", JsonText.Ag(error));
+					throw new FtpException("JSON parsing error.", JsonText.GetMessage(error));
 				}
 			}
 		}
@@ -65,7 +65,7 @@ namespace RssDataProvider
 						{
 							return path;
 						}
-						path = StringHelper.D(path, 0, path.Length - 1);
+						path = StringHelper.Substring(path, 0, path.Length - 1);
 					}
 					// On write, "[0]" is stripped, so "a[0]/b" and "a/b" normalize to the same
 					// key.
@@ -73,12 +73,12 @@ namespace RssDataProvider
 					{
 						path = path.Replace("[0]", "");
 					}
-					string[] pathParts = JsonText.HC(path, "/");
+					string[] pathParts = JsonText.Split(path, false, "/");
 
 					path = "";
 					for (int i = 0;i < pathParts.Length;i++)
 					{
-						if (!JsonText.XO(pathParts[i]))
+						if (!JsonText.IsNullOrEmpty(pathParts[i]))
 						{
 							int idx = pathParts[i].IndexOf(':');
 							string ns = pathParts[i];
@@ -89,13 +89,13 @@ namespace RssDataProvider
 							{
 								int arrayidx = pathParts[i].IndexOf('[');
 								idx = ns.IndexOf(':', 0, arrayidx);
-								path = path + "/" + StringHelper.D(ns, idx + 1, arrayidx);
-								string attr = JsonText.td(StringHelper.o(ns, arrayidx), "\\s+|&quot;", "");
+								path = path + "/" + StringHelper.Substring(ns, idx + 1, arrayidx);
+								string attr = JsonText.RegexReplace(StringHelper.Substring(ns, arrayidx), "\\s+|&quot;", "");
 								path += attr;
 							}
 							else
 							{
-								path = path + "/" + StringHelper.D(ns, idx + 1, ns.Length);
+								path = path + "/" + StringHelper.Substring(ns, idx + 1, ns.Length);
 							}
 						}
 					}
@@ -121,7 +121,7 @@ namespace RssDataProvider
 			}
 			else
 			{
-				int size = input.b() * 2;
+				int size = input.Count * 2;
 				for (int i = 0;i < primeArray.Length;i++)
 				{
 					if (primeArray[i] > size)
@@ -131,14 +131,14 @@ namespace RssDataProvider
 					}
 				}
 				ClaimCollection output = new ClaimCollection(size);
-				ClaimEnumerator it = input.L();
-				while (it.Cd())
+				ClaimEnumerator it = input.GetKeyEnumerator();
+				while (it.MoveNext())
 				{
-					string temp = (string)it.CR();
-					string val = (string)input.T(temp);
+					string temp = (string)it.GetCurrent();
+					string val = (string)input.Get(temp);
 					string json = NormalizePath(temp, compactPath);
 					// val.ToLower() throws if a value is null while typeToString is true.
-					output.Q(json, typeToString ? val.ToLower() : val);
+					output.Put(json, typeToString ? val.ToLower() : val);
 				}
 				msg = output;
 			}
@@ -167,19 +167,19 @@ namespace RssDataProvider
 				{
 					nsize *= 2;
 					string[] tempStr = new string[nsize];
-					ArrayUtil.S(name, 0, tempStr, 0, count);
+					ArrayUtil.Copy(name, 0, tempStr, 0, count);
 					name = tempStr;
 
 					int[] tempInt = new int[nsize];
-					ArrayUtil.S(iidx, 0, tempInt, 0, count);
+					ArrayUtil.Copy(iidx, 0, tempInt, 0, count);
 					iidx = tempInt;
 
 					ObjectList[] temp = new ObjectList[nsize];
-					ArrayUtil.S(inames, 0, temp, 0, count);
+					ArrayUtil.Copy(inames, 0, temp, 0, count);
 					inames = temp;
 
 					ObjectList[] temp2 = new ObjectList[nsize];
-					ArrayUtil.S(iparents, 0, temp2, 0, count);
+					ArrayUtil.Copy(iparents, 0, temp2, 0, count);
 					iparents = temp2;
 				}
 

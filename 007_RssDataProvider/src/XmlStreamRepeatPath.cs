@@ -35,16 +35,16 @@ namespace RssDataProvider
 			ApplyFlattenKeys(inf, false);
 			if (lookForFlattenRecords)
 			{
-				 ClaimEnumerator it = jsdn.L();
-				 while (it.Cd())
+				 ClaimEnumerator it = jsdn.GetKeyEnumerator();
+				 while (it.MoveNext())
 				 {
-					 string temp = (string)it.CR();
+					 string temp = (string)it.GetCurrent();
 					 string additionalAt = "";
 					 int firstAt = temp.IndexOf('@');
 					if (firstAt > 0)
 					{
-						 additionalAt = StringHelper.o(temp, firstAt);
-						 temp = StringHelper.D(temp, 0, firstAt);
+						 additionalAt = StringHelper.Substring(temp, firstAt);
+						 temp = StringHelper.Substring(temp, 0, firstAt);
 					}
 					if (repeatingElements == false && temp.EndsWith("]"))
 					{
@@ -59,12 +59,12 @@ namespace RssDataProvider
 						if (temp.IndexOf("[0]") < (temp.Length - 3))
 						{
 							wildcardRepeatingElements = true;
-							 string truePath = JsonText.tH(temp, "[0]", "");
+							 string truePath = JsonText.Replace(temp, "[0]", "");
 							if (temp.EndsWith("[0]"))
 							{
-								temp = StringHelper.D(temp, 0, temp.Length - 3);
+								temp = StringHelper.Substring(temp, 0, temp.Length - 3);
 							}
-							WRP.b(truePath + additionalAt, temp + additionalAt);
+							WRP.Put(truePath + additionalAt, temp + additionalAt);
 						}
 					}
 				 }
@@ -87,7 +87,7 @@ namespace RssDataProvider
 			{
 				 try
 				 {
-					if (swrp.s() > xml.o().Length)
+					if (swrp.Length() > xml.o().Length)
 					{
 						// If the parent is a repeated sibling (index > 0) and was recorded as a
 						// parent, its index goes into the repeat path, e.g. "[1]/child".
@@ -105,7 +105,7 @@ namespace RssDataProvider
 						// At or above the row element, the repeat path restarts from the full
 						// current path.
 						swrpIdx = -1;
-						 swrp.w(0);
+						 swrp.SetLength(0);
 						PushRepeatPath(xpath_dsn.ToString());
 					}
 					wasFlattened = true;
@@ -154,7 +154,7 @@ namespace RssDataProvider
 			for (int i = 0;i < as1;i++)
 			{
 				 string path_value;
-				if (stackOfOuterNodes.CurrentIndex() > 0 && xpath_dsn.s() > xml.o().Length && fek_ftsr.ContainsKey(xpath_dsn.ToString()))
+				if (stackOfOuterNodes.CurrentIndex() > 0 && xpath_dsn.Length() > xml.o().Length && fek_ftsr.ContainsKey(xpath_dsn.ToString()))
 				{
 					path_value = swrp.ToString() + "[" + stackOfOuterNodes.CurrentIndex() + "]@" + reader.GetChildName(i);
 				}
@@ -182,7 +182,7 @@ namespace RssDataProvider
 			{
 				if (WRP.ContainsKey(xpstr))
 				{
-					xpstr = WRP.h(xpstr);
+					xpstr = WRP.Get(xpstr);
 				}
 			}
 			if (repeatingElements)
@@ -190,7 +190,7 @@ namespace RssDataProvider
 				full = xpstr + "[" + stackOfOuterNodes.CurrentIndex() + "]";
 				if (jsdn.ContainsKey(full))
 				{
-					xml.q(full, (string)jsdn.T(full), flattenOutput ? null : xmlstr_path.ToString());
+					xml.q(full, (string)jsdn.Get(full), flattenOutput ? null : xmlstr_path.ToString());
 				}
 			}
 			if (exact)
@@ -201,7 +201,7 @@ namespace RssDataProvider
 			{
 				if (jsdn.ContainsKey(xpstr))
 				{
-					xml.q(xpstr, (string)jsdn.T(xpstr), flattenOutput ? null : xmlstr_path.ToString());
+					xml.q(xpstr, (string)jsdn.Get(xpstr), flattenOutput ? null : xmlstr_path.ToString());
 					if (xpstr.IndexOf('[') > 0)
 					{
 						base.StoreValue(keyname, true);
@@ -211,7 +211,7 @@ namespace RssDataProvider
 			}
 			if (includeNulls && xml.u())
 			{
-				if (lookAheads && xpath_dsn.f(keyPeriodProtector) > 0)
+				if (lookAheads && xpath_dsn.IndexOf(keyPeriodProtector) > 0)
 				{
 					base.StoreValue(keyname, false);
 					return;
@@ -236,23 +236,23 @@ namespace RssDataProvider
 			{
 				if (WRP.ContainsKey(path))
 				{
-					path = WRP.h(path);
+					path = WRP.Get(path);
 				}
 			}
 			if (repeatingElements)
 			{
 				// Puts the sibling index before the attribute: "p@id" becomes "p[2]@id".
-				full = StringHelper.D(path, 0, path.LastIndexOf('@')) + "[" + stackOfOuterNodes.CurrentIndex() + "]@" + name;
+				full = StringHelper.Substring(path, 0, path.LastIndexOf('@')) + "[" + stackOfOuterNodes.CurrentIndex() + "]@" + name;
 				if (jsdn.ContainsKey(full))
 				{
-					xml.q(full, (string)jsdn.T(full), val);
+					xml.q(full, (string)jsdn.Get(full), val);
 				}
 			}
 			if (multipleSameNodeRepeatPath)
 			{
 				if (jsdn.ContainsKey(path))
 				{
-					xml.q(path, (string)jsdn.T(path), val);
+					xml.q(path, (string)jsdn.Get(path), val);
 					if (path.IndexOf("[") > 0)
 					{
 						 // Also stores under the plain element path so a non-indexed column is
@@ -282,8 +282,8 @@ namespace RssDataProvider
 		private void PushRepeatPath(string _tagName)
 		{
 			   swrpIdx++;
-			   xpstackSWRP[swrpIdx] = swrp.s();
-			   swrp.Be(_tagName);
+			   xpstackSWRP[swrpIdx] = swrp.Length();
+			   swrp.Append(_tagName);
 		}
 
 		private void PopRepeatPath()
@@ -292,7 +292,7 @@ namespace RssDataProvider
 			 {
 				return;
 			 }
-			 swrp.w(xpstackSWRP[swrpIdx]);
+			 swrp.SetLength(xpstackSWRP[swrpIdx]);
 			 swrpIdx--;
 		}
 	}

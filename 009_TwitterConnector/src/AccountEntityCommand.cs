@@ -32,7 +32,7 @@ internal class AccountEntityCommand: TwitterConnectorBase, ICommand, IResumable
         {
         this.QueryEntities(Connection.Wu());
       } catch(Exception ex) {
-      throw new ApiException(StringHelper.KL(ex));}
+      throw new ApiException(StringHelper.GetMessage(ex));}
 
       }
     private void QueryEntities(ExecutionContext2 input)
@@ -42,7 +42,7 @@ internal class AccountEntityCommand: TwitterConnectorBase, ICommand, IResumable
       string entityType = Connection.WQ("EntityType");
       // The "accounts" type is the account list itself. Every other type is a sub-path of a
       // resolved account id.
-      if(!StringHelper.PB(entityType,"accounts"))
+      if(!StringHelper.EqualsIgnoreCase(entityType,"accounts"))
         {
         accountId = GetAccountId(Connection);
         url = url + accountId + "/" + entityType;
@@ -50,10 +50,10 @@ internal class AccountEntityCommand: TwitterConnectorBase, ICommand, IResumable
       ItemBag parameters = new ItemBag();
       // Calls ToLower on the value directly, so an unset includedeleted input has to come back as
       // a string and not null.
-      parameters.E("with_deleted",Connection.WQ("includedeleted").ToLower());
-      if(!StringHelper.Ry(Connection.WQ("nextpagetoken")))
+      parameters.Add("with_deleted",Connection.WQ("includedeleted").ToLower());
+      if(!StringHelper.IsNullOrEmpty(Connection.WQ("nextpagetoken")))
         {
-        parameters.E("cursor",Connection.WQ("nextpagetoken"));
+        parameters.Add("cursor",Connection.WQ("nextpagetoken"));
         }
       RequestInfo request = new RequestInfo(input);
       RequestBuilder builder = new RequestBuilder(request);

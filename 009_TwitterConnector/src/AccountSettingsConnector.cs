@@ -12,7 +12,7 @@ namespace Twitter.Connector
 			try {
 				this.LoadSettings(Connection.Wu());
 			} catch(Exception ex) {
-				throw new ApiException(StringHelper.KL(ex));
+				throw new ApiException(StringHelper.GetMessage(ex));
 			}
 		}
 		
@@ -36,11 +36,11 @@ namespace Twitter.Connector
 		
 		public string I() {
 			TextBuilder builder = new TextBuilder();
-			builder.Ft("<mirorel:info desc='Shows general information about the currently authenticated user.'>");
-			builder.Ft(AuthInputs);	
-			builder.Ft(CommonInputs);
-			builder.Ft(AccountSettingsSchema(""));
-			builder.Ft("</mirorel:info>");
+			builder.Append("<mirorel:info desc='Shows general information about the currently authenticated user.'>");
+			builder.Append(AuthInputs);	
+			builder.Append(CommonInputs);
+			builder.Append(AccountSettingsSchema(""));
+			builder.Append("</mirorel:info>");
 			string info = builder.ToString();
 			return info;
 		}
@@ -58,7 +58,7 @@ namespace Twitter.Connector
 			try {
 				LoadAccounts(Connection.Wu());
 			} catch(Exception ex) {
-				throw new ApiException(StringHelper.KL(ex));
+				throw new ApiException(StringHelper.GetMessage(ex));
 			}
 		}
 		private void LoadAccounts(ExecutionContext2 executionContext) {
@@ -91,7 +91,7 @@ namespace Twitter.Connector
 			try {
 				this.LoadAudiences(Connection.Wu());
 			} catch(Exception ex) {
-				throw new ApiException(StringHelper.KL(ex));
+				throw new ApiException(StringHelper.GetMessage(ex));
 			}
 		}
 

@@ -27,11 +27,11 @@ namespace Twitter.Connector
 			if (!bms)
 				InitializeService(pResult);
 
-            if (pRow != null && !StringHelper.Ry(pRow.h("odata:kind")) && !StringHelper.Ry(pRow.h("odata:name")) && pRow.h("odata:kind").ToLower().Equals("entityset"))
+            if (pRow != null && !StringHelper.IsNullOrEmpty(pRow.h("odata:kind")) && !StringHelper.IsNullOrEmpty(pRow.h("odata:name")) && pRow.h("odata:kind").ToLower().Equals("entityset"))
             {
 				this.WriteCollectionEntry(pRow.h("odata:name"));
             }
-            else if (pRow != null && !StringHelper.Ry(pRow.h("odata:kind")) && !StringHelper.Ry(pRow.h("odata:name")) 
+            else if (pRow != null && !StringHelper.IsNullOrEmpty(pRow.h("odata:kind")) && !StringHelper.IsNullOrEmpty(pRow.h("odata:name")) 
 				&& pRow.h("odata:kind").ToLower().Equals("singleton") && this.ODataVersion >= Version4)
             {
 				this.WriteWorkspaceItem("metadata:singleton", pRow.h("odata:name"));
@@ -42,24 +42,24 @@ namespace Twitter.Connector
 
         protected internal virtual void WriteServiceHeader(string pDefaultName)	
         {
-            F.Ft("<?xml version=\"1.0\" encoding=\"utf-8\" standalone=\"yes\"?>\r\n");
-            F.Ft("<service xml:base=\"");
+            F.Append("<?xml version=\"1.0\" encoding=\"utf-8\" standalone=\"yes\"?>\r\n");
+            F.Append("<service xml:base=\"");
             if (pDefaultName == null)
             {
                 pDefaultName = "Default";
             }
-            F.Ft(this.BaseUri);
-            F.Ft("\" ");
-            F.Ft("xmlns:atom=\"http://www.w3.org/2005/Atom\" ");
-            F.Ft("xmlns:app=\"http://www.w3.org/2007/app\" ");
+            F.Append(this.BaseUri);
+            F.Append("\" ");
+            F.Append("xmlns:atom=\"http://www.w3.org/2005/Atom\" ");
+            F.Append("xmlns:app=\"http://www.w3.org/2007/app\" ");
             if (this.ODataVersion >= Version4)
             {
-                F.Ft("xmlns:metadata=\"").Ft("http://docs.oasis-open.org/odata/ns/metadata").Ft("\" ");
-                F.Ft("metadata:context=\"$metadata\" ");
+                F.Append("xmlns:metadata=\"").Append("http://docs.oasis-open.org/odata/ns/metadata").Append("\" ");
+                F.Append("metadata:context=\"$metadata\" ");
             }
-            F.Ft("xmlns=\"http://www.w3.org/2007/app\">\r\n");
-            F.Ft(SingleIndent + "<workspace>\r\n");
-            F.Ft(DoubleIndent + "<atom:title>" + pDefaultName + "</atom:title>\r\n");
+            F.Append("xmlns=\"http://www.w3.org/2007/app\">\r\n");
+            F.Append(SingleIndent + "<workspace>\r\n");
+            F.Append(DoubleIndent + "<atom:title>" + pDefaultName + "</atom:title>\r\n");
         }
 
         protected internal virtual void WriteCollectionEntry(string pCollection)
@@ -69,18 +69,18 @@ namespace Twitter.Connector
 
         protected internal virtual void WriteWorkspaceItem(string pType, string pCollection)
 		{
-            F.Ft(DoubleIndent+"<"+pType+" href=\"");
-            F.Ft(Helpers.o(pCollection));
-            F.Ft("\">\r\n");
-            F.Ft(TripleIndent + "<atom:title>");
-            F.Ft(Helpers.o(pCollection));
-            F.Ft("</atom:title>\r\n");
-            F.Ft(DoubleIndent + "</" + pType + ">\r\n");
+            F.Append(DoubleIndent+"<"+pType+" href=\"");
+            F.Append(Helpers.o(pCollection));
+            F.Append("\">\r\n");
+            F.Append(TripleIndent + "<atom:title>");
+            F.Append(Helpers.o(pCollection));
+            F.Append("</atom:title>\r\n");
+            F.Append(DoubleIndent + "</" + pType + ">\r\n");
 		}
 
         protected internal virtual void WriteWorkspaceEnd()
 		{
-			F.Ft(SingleIndent+"</workspace>\r\n</service>\r\n");
+			F.Append(SingleIndent+"</workspace>\r\n</service>\r\n");
 		}
 
         protected internal void InitializeService(ExecutionContext pResult)
@@ -98,11 +98,11 @@ namespace Twitter.Connector
                 int x1 = this.BaseUri.IndexOf(".rsc");
                 if (x1 > -1)
                 {
-                    this.BaseUri = StringHelper2.N(this.BaseUri, 0, x1 + 4) + "/";
+                    this.BaseUri = StringHelper2.Substring(this.BaseUri, 0, x1 + 4) + "/";
                 }
 
 				string db = RequestDatabase.o(SessionFactory.M());
-				if (!StringHelper.Ry(db))
+				if (!StringHelper.IsNullOrEmpty(db))
 				{
 					this.BaseUri = this.BaseUri + "@" + db + "/";
 				}
@@ -139,7 +139,7 @@ namespace Twitter.Connector
             }
             else
             {
-                if (StringHelper2.V(fo, "xml") || StringHelper2.V(fo, "application/atom+xml"))
+                if (StringHelper2.EqualsIgnoreCase(fo, "xml") || StringHelper2.EqualsIgnoreCase(fo, "application/atom+xml"))
                 {
                     contentType = "application/xml;charset=utf-8";
                 }

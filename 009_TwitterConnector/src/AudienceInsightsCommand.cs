@@ -36,7 +36,7 @@ internal class AudienceInsightsCommand: TwitterConnectorBase, ICommand, IResumab
         {
         QueryInsights(Connection.Wu());
       } catch(Exception ex) {
-      throw new ApiException(StringHelper.KL(ex));}
+      throw new ApiException(StringHelper.GetMessage(ex));}
 
       }
     private void QueryInsights(ExecutionContext2 input)
@@ -50,15 +50,15 @@ internal class AudienceInsightsCommand: TwitterConnectorBase, ICommand, IResumab
       queryPairs.Add(new string[]{"accountid",accountId});
       queryPairs.Add(new string[]{"audiencetype",audienceType});
       ItemBag parameters = new ItemBag();
-      parameters.E("audience_type",audienceType);
+      parameters.Add("audience_type",audienceType);
       // The ORGANIC audience type requires both a value and an interaction type. Other types send
       // only audience_type.
-      if(StringHelper.PB(audienceType,"ORGANIC"))
+      if(StringHelper.EqualsIgnoreCase(audienceType,"ORGANIC"))
         {
-        if(!StringHelper.Ry(audienceValue) && !StringHelper.Ry(interactionType))
+        if(!StringHelper.IsNullOrEmpty(audienceValue) && !StringHelper.IsNullOrEmpty(interactionType))
           {
-          parameters.E("audience_value",audienceValue);
-          parameters.E("interaction_type",interactionType);
+          parameters.Add("audience_value",audienceValue);
+          parameters.Add("interaction_type",interactionType);
           queryPairs.Add(new string[]{"audiencevalue",audienceValue});
           queryPairs.Add(new string[]{"interactiontype",interactionType});
           }
@@ -85,7 +85,7 @@ internal class AudienceInsightsCommand: TwitterConnectorBase, ICommand, IResumab
     public void SetNextPage(IOperationContext context)
       {
       ExecutionContext2 row = context.WA();
-      StringHelper.gI(context.Wn(),row,true);
+      StringHelper.CopyValues(context.Wn(),row,true);
       context.WZ("*");
       string category = row.LL("repeatelementname");
       string typeName = row.LL("results_name");
@@ -94,10 +94,10 @@ internal class AudienceInsightsCommand: TwitterConnectorBase, ICommand, IResumab
       // The first result has no index suffix and later ones use results_1_, results_2_, and so on.
       // The loop stops at the first entry that is missing a name or a percentage. TypeValue is
       // taken only from the first entry.
-      for(int index = 1; !StringHelper.Ry(typeName) && !StringHelper.Ry(percentage); index++)
+      for(int index = 1; !StringHelper.IsNullOrEmpty(typeName) && !StringHelper.IsNullOrEmpty(percentage); index++)
         {
-        for(int i = 0; i < queryPairs.w(); i++)
-          context.yL(queryPairs.DH(i)[0],queryPairs.DH(i)[1]);
+        for(int i = 0; i < queryPairs.Count(); i++)
+          context.yL(queryPairs.Get(i)[0],queryPairs.Get(i)[1]);
         context.yL("Category",category);
         context.yL("Type",typeName);
         context.yL("Percentage",percentage);
@@ -114,14 +114,14 @@ internal class AudienceInsightsCommand: TwitterConnectorBase, ICommand, IResumab
     public string Describe()
       {
       TextBuilder info = new TextBuilder();
-      info.Ft("<mirorel:info desc=\'Looks up information on a specified user id or screen name.\'>");
-      info.Ft(AuthInputs);
-      info.Ft("<input name=\'user_id\' desc=\'The ID of the user to return results for. Helpful for distinguishing when a valid user ID is also a valid screen name.\' />");
-      info.Ft("<input name=\'screen_name\' desc=\'The screen name of the user to return results for. Helpful for distinguishing when a valid screen name is also a user ID.\' />");
-      info.Ft("<input name=\'include_entities\' desc=\'When set to true, each tweet will include a node called \"entities,\". This node offers a variety of metadata about the tweet in a discreet structure, including: user_mentions, urls, and hashtags.\' values=\'true,false\' default=\'false\' />");
-      info.Ft(CommonInputs);
-      info.Ft(UserSchema(""));
-      info.Ft("</mirorel:info>");
+      info.Append("<mirorel:info desc=\'Looks up information on a specified user id or screen name.\'>");
+      info.Append(AuthInputs);
+      info.Append("<input name=\'user_id\' desc=\'The ID of the user to return results for. Helpful for distinguishing when a valid user ID is also a valid screen name.\' />");
+      info.Append("<input name=\'screen_name\' desc=\'The screen name of the user to return results for. Helpful for distinguishing when a valid screen name is also a user ID.\' />");
+      info.Append("<input name=\'include_entities\' desc=\'When set to true, each tweet will include a node called \"entities,\". This node offers a variety of metadata about the tweet in a discreet structure, including: user_mentions, urls, and hashtags.\' values=\'true,false\' default=\'false\' />");
+      info.Append(CommonInputs);
+      info.Append(UserSchema(""));
+      info.Append("</mirorel:info>");
       string result = info.ToString();
       return result;
       }

@@ -15,28 +15,18 @@ namespace Twitter.Connector
         private readonly Dictionary<string, object> values = new Dictionary<string, object>();
 
         /// <summary>Puts a value; an existing key keeps its place and gets the new value.</summary>
-        public void E(string key, object value)
+        public void Add(string key, object value)
         {
             if (!values.ContainsKey(key))
                 keys.Add(key);
             values[key] = value;
         }
 
-        public void Add(string key, object value)
-        {
-            E(key, value);
-        }
-
         /// <summary>The value for key, or null.</summary>
-        public object q(string key)
+        public object Get(string key)
         {
             object value;
             return values.TryGetValue(key, out value) ? value : null;
-        }
-
-        public object Get(string key)
-        {
-            return q(key);
         }
 
         public bool ContainsKey(string key)
@@ -57,13 +47,13 @@ namespace Twitter.Connector
         }
 
         /// <summary>The number of keys.</summary>
-        public int M()
+        public int Count()
         {
             return keys.Count;
         }
 
         /// <summary>A cursor over a snapshot of the keys.</summary>
-        public Cursor C()
+        public Cursor GetCursor()
         {
             return new Cursor(keys.ToArray());
         }
@@ -75,7 +65,7 @@ namespace Twitter.Connector
     }
 
     /// <summary>
-    /// Forward cursor: LH moves to the next entry and says whether there is one, Lg returns it.
+    /// Forward cursor: MoveNext moves to the next entry and says whether there is one, GetCurrent returns it.
     /// </summary>
     internal class Cursor
     {
@@ -87,20 +77,20 @@ namespace Twitter.Connector
             this.items = items;
         }
 
-        public bool LH()
+        public bool MoveNext()
         {
             index++;
             return index < items.Length;
         }
 
-        public object Lg()
+        public object GetCurrent()
         {
             return items[index];
         }
     }
 
     /// <summary>
-    /// List of objects: G is the count, h the item at an index.
+    /// List of objects: Count is the count, Get the item at an index.
     /// </summary>
     internal partial class ItemList
     {
@@ -131,19 +121,19 @@ namespace Twitter.Connector
             return items.Contains(item);
         }
 
-        public int G()
+        public int Count()
         {
             return items.Count;
         }
 
-        public object h(int index)
+        public object Get(int index)
         {
             return items[index];
         }
     }
 
     /// <summary>
-    /// Typed list used for collected results: Add, DH (item at index) and w (count).
+    /// Typed list used for collected results: Add, Get (item at index) and Count.
     /// </summary>
     internal class IResultSink<T> : IEnumerable<T>
     {
@@ -169,19 +159,19 @@ namespace Twitter.Connector
             return items.Contains(item);
         }
 
-        /// <summary>The items as an array (M; o for an array of the given element type).</summary>
-        public T[] M()
+        /// <summary>The items as an array (of the given element type, when one is given).</summary>
+        public T[] ToArray()
         {
             return items.ToArray();
         }
 
-        public T[] o(Type elementType)
+        public T[] ToArray(Type elementType)
         {
             return items.ToArray();
         }
 
         /// <summary>Adds every item of another sink.</summary>
-        public void Y(IResultSink<T> other)
+        public void AddAll(IResultSink<T> other)
         {
             items.AddRange(other.items);
         }
@@ -206,19 +196,19 @@ namespace Twitter.Connector
             items.Add(item);
         }
 
-        public T DH(int index)
+        public T Get(int index)
         {
             return items[index];
         }
 
-        public int w()
+        public int Count()
         {
             return items.Count;
         }
     }
 
     /// <summary>
-    /// Typed list of names: Add, M (item at index) and l (count).
+    /// Typed list of names: Add, Get (item at index) and Count.
     /// </summary>
     internal partial class StringCollection<T>
     {
@@ -229,39 +219,34 @@ namespace Twitter.Connector
             items.Add(item);
         }
 
-        public T M(int index)
+        public T Get(int index)
         {
             return items[index];
         }
 
-        public int l()
+        public int Count()
         {
             return items.Count;
         }
     }
 
     /// <summary>
-    /// Typed hash table: V puts, M gets (default when missing), Add adds; i is a cursor over the
-    /// keys in the order they were first put, B their number.
+    /// Typed hash table: Add puts, Get gets (default when missing); GetCursor is a cursor over the
+    /// keys in the order they were first put, Count their number.
     /// </summary>
     internal class IndexTable<TKey, TValue>
     {
         private readonly Dictionary<TKey, TValue> map = new Dictionary<TKey, TValue>();
         private readonly List<TKey> keys = new List<TKey>();
 
-        public void V(TKey key, TValue value)
+        public void Add(TKey key, TValue value)
         {
             if (!map.ContainsKey(key))
                 keys.Add(key);
             map[key] = value;
         }
 
-        public void Add(TKey key, TValue value)
-        {
-            V(key, value);
-        }
-
-        public TValue M(TKey key)
+        public TValue Get(TKey key)
         {
             TValue value;
             return map.TryGetValue(key, out value) ? value : default(TValue);
@@ -272,7 +257,7 @@ namespace Twitter.Connector
             return map.ContainsKey(key);
         }
 
-        public Cursor i()
+        public Cursor GetCursor()
         {
             object[] items = new object[keys.Count];
             for (int n = 0; n < keys.Count; n++)
@@ -280,26 +265,20 @@ namespace Twitter.Connector
             return new Cursor(items);
         }
 
-        public int B()
+        public int Count()
         {
             return keys.Count;
         }
     }
 
     /// <summary>
-    /// String builder of the part: Ft and Append add text, AppendLine adds a line, q is the length.
+    /// String builder of the part: Append adds text, AppendLine adds a line, Length is the length.
     /// </summary>
     internal partial class TextBuilder
     {
         private readonly StringBuilder sb = new StringBuilder();
 
-        public TextBuilder Ft(string text)
-        {
-            sb.Append(text);
-            return this;
-        }
-
-        public TextBuilder Ft(char c)
+        public TextBuilder Append(char c)
         {
             sb.Append(c);
             return this;
@@ -317,7 +296,7 @@ namespace Twitter.Connector
             return this;
         }
 
-        public int q()
+        public int Length()
         {
             return sb.Length;
         }

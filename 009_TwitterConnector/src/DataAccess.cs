@@ -84,7 +84,7 @@ namespace Twitter.Connector
                 if (step.Groups[1].Value == "set" && a.TryGetValue("attr", out value))
                 {
                     string name = value.StartsWith("_input.") ? value.Substring(7) : value;
-                    if (StringHelper.Ry(input.LL(name)) || !value.StartsWith("_input."))
+                    if (StringHelper.IsNullOrEmpty(input.LL(name)) || !value.StartsWith("_input."))
                         input.eP(name, a.TryGetValue("value", out value) ? value : "");
                 }
                 else if (step.Groups[1].Value == "throw")
@@ -125,12 +125,12 @@ namespace Twitter.Connector
         {
             if (types == null)
                 return null;
-            Cursor keys = types.i();
-            while (keys.LH())
+            Cursor keys = types.GetCursor();
+            while (keys.MoveNext())
             {
-                string key = (string)keys.Lg();
+                string key = (string)keys.GetCurrent();
                 if (key.EndsWith("." + suffix, StringComparison.Ordinal))
-                    return types.M(key);
+                    return types.Get(key);
             }
             return null;
         }
@@ -238,7 +238,7 @@ namespace Twitter.Connector
             {
                 switch (dataType)
                 {
-                    case ColumnInfo.DATA_TYPE_BOOLEAN: return StringHelper.PL(text, false);
+                    case ColumnInfo.DATA_TYPE_BOOLEAN: return StringHelper.ParseBoolean(text, false);
                     case ColumnInfo.DATA_TYPE_INTEGER: return int.Parse(text, CultureInfo.InvariantCulture);
                     case ColumnInfo.DATA_TYPE_BIGINT: return long.Parse(text, CultureInfo.InvariantCulture);
                     case ColumnInfo.DATA_TYPE_DOUBLE: return double.Parse(text, CultureInfo.InvariantCulture);

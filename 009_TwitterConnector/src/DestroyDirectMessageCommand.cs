@@ -27,7 +27,7 @@ internal class DestroyDirectMessageCommand: TwitterConnectorBase, ICommand
         {
         this.DestroyMessage(Connection.Wu());
       } catch(Exception ex) {
-      throw new ApiException(StringHelper.KL(ex));}
+      throw new ApiException(StringHelper.GetMessage(ex));}
 
       }
     /// <summary>
@@ -38,11 +38,11 @@ internal class DestroyDirectMessageCommand: TwitterConnectorBase, ICommand
       {
       this.RequireAttribute("id");
       this.ConfigureAuthentication();
-      // The id is trimmed before StringHelper.RT is applied.
-      string id = StringHelper.RT(Connection.WQ("id").Trim());
+      // The id is trimmed before StringHelper.StripBrackets is applied.
+      string id = StringHelper.StripBrackets(Connection.WQ("id").Trim());
       string url = "https://api.twitter.com/1.1/direct_messages/events/destroy.json";
       ItemBag parameters = new ItemBag();
-      parameters.E("id",id);
+      parameters.Add("id",id);
       RequestInfo request = new RequestInfo(input);
       RequestBuilder builder = new RequestBuilder(request);
       ExecuteRequest(builder,request,input,"DELETE",url,parameters,null);
@@ -52,12 +52,12 @@ internal class DestroyDirectMessageCommand: TwitterConnectorBase, ICommand
     public string Describe()
       {
       TextBuilder info = new TextBuilder();
-      info.Ft("<mirorel:info desc='Destroys the direct message matching the specified id.'>");
-      info.Ft(AuthInputs);
-      info.Ft("<input name='id' desc='The id of the direct message to destroy.' required='true' />");
-      info.Ft(CommonInputs);
-      info.Ft(DirectMessageSchema(""));
-      info.Ft("</mirorel:info>");
+      info.Append("<mirorel:info desc='Destroys the direct message matching the specified id.'>");
+      info.Append(AuthInputs);
+      info.Append("<input name='id' desc='The id of the direct message to destroy.' required='true' />");
+      info.Append(CommonInputs);
+      info.Append(DirectMessageSchema(""));
+      info.Append("</mirorel:info>");
       string result = info.ToString();
       return result;
       }

@@ -27,7 +27,7 @@ internal class GetDirectMessageCommand: TwitterConnectorBase, ICommand
         {
         this.GetMessage(Connection.Wu());
       } catch(Exception ex) {
-      throw new ApiException(StringHelper.KL(ex));}
+      throw new ApiException(StringHelper.GetMessage(ex));}
 
       }
     /// <summary>
@@ -38,13 +38,13 @@ internal class GetDirectMessageCommand: TwitterConnectorBase, ICommand
       {
       this.RequireAttribute("id");
       this.ConfigureAuthentication();
-      string id = StringHelper.RT(Connection.WQ("id").Trim());
+      string id = StringHelper.StripBrackets(Connection.WQ("id").Trim());
       string url = "https://api.twitter.com/1.1/direct_messages/events/show.json";
       ItemBag parameters = new ItemBag();
-      parameters.E("id",id);
-      if(!StringHelper.Ry(Connection.WQ("include_entities")))
+      parameters.Add("id",id);
+      if(!StringHelper.IsNullOrEmpty(Connection.WQ("include_entities")))
         {
-        parameters.E("include_entities",Connection.WQ("include_entities"));
+        parameters.Add("include_entities",Connection.WQ("include_entities"));
         }
       RequestInfo request = new RequestInfo(input);
       RequestBuilder builder = new RequestBuilder(request);
@@ -55,16 +55,16 @@ internal class GetDirectMessageCommand: TwitterConnectorBase, ICommand
     public string Describe()
       {
       TextBuilder info = new TextBuilder();
-      info.Ft("<mirorel:info desc='Retrieves direct messages that have been received by the authenticated author.'>");
-      info.Ft(AuthInputs);
-      info.Ft("<input name='id' desc='The id of the direct message to get.' required='true' />");
-      info.Ft("<input name='include_entities' desc='Whether or not to include entries.' values='true,false'/>");
-      info.Ft(CommonInputs);
-      info.Ft(DirectMessageSchema(""));
-      info.Ft(EntitiesSchema(""));
-      info.Ft(UserSchema("sender_"));
-      info.Ft(UserSchema("recipient_"));
-      info.Ft("</mirorel:info>");
+      info.Append("<mirorel:info desc='Retrieves direct messages that have been received by the authenticated author.'>");
+      info.Append(AuthInputs);
+      info.Append("<input name='id' desc='The id of the direct message to get.' required='true' />");
+      info.Append("<input name='include_entities' desc='Whether or not to include entries.' values='true,false'/>");
+      info.Append(CommonInputs);
+      info.Append(DirectMessageSchema(""));
+      info.Append(EntitiesSchema(""));
+      info.Append(UserSchema("sender_"));
+      info.Append(UserSchema("recipient_"));
+      info.Append("</mirorel:info>");
       string result = info.ToString();
       return result;
       }

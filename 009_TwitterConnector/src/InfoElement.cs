@@ -23,10 +23,10 @@ namespace Twitter.Connector
 			string restrictRole = "";
 			IndexTable<string, string> others = new IndexTable<string, string>();
 			ItemLoader.G(this.definition.FF());
-			Cursor cursor = this.definition.W.Y();
-			while (cursor.LH())
+			Cursor cursor = this.definition.W.GetCursor();
+			while (cursor.MoveNext())
 			{
-				AttributeNode attribute = (AttributeNode)cursor.Lg();
+				AttributeNode attribute = (AttributeNode)cursor.GetCurrent();
 				string attrName = attribute.V();
 				string attrValue = attribute.C();
 				bool skip = !attrName.StartsWith("desc");
@@ -109,7 +109,7 @@ namespace Twitter.Connector
 															skip = !attribute.B().Equals("other");
 															if (!skip)
 															{
-																others.V("other:" + attrName, attrValue);
+																others.Add("other:" + attrName, attrValue);
 															}
 															else
 															{
@@ -130,43 +130,43 @@ namespace Twitter.Connector
 			try
 			{
 				TextBuilder text = new TextBuilder();
-				text.Ft("<").Ft(GetName()).Ft(" description=\"").Ft(description);
-				text.Ft("\" keywords=\"").Ft(keywords);
-				text.Ft("\" title=\"").Ft(title);
-				text.Ft("\" treatas=\"").Ft(treatAs);
-				text.Ft("\" url=\"").Ft(url);
-				text.Ft("\" properties=\"").Ft(properties);
-				text.Ft("\" compileoptions=\"").Ft(compileOptions);
-				text.Ft("\" connection=\"").Ft(connection);
-				text.Ft("\" restrictuser=\"").Ft(restrictUser);
-				text.Ft("\" restrictrole=\"").Ft(restrictRole);
-				Cursor keys = others.i();
-				while (keys.LH())
+				text.Append("<").Append(GetName()).Append(" description=\"").Append(description);
+				text.Append("\" keywords=\"").Append(keywords);
+				text.Append("\" title=\"").Append(title);
+				text.Append("\" treatas=\"").Append(treatAs);
+				text.Append("\" url=\"").Append(url);
+				text.Append("\" properties=\"").Append(properties);
+				text.Append("\" compileoptions=\"").Append(compileOptions);
+				text.Append("\" connection=\"").Append(connection);
+				text.Append("\" restrictuser=\"").Append(restrictUser);
+				text.Append("\" restrictrole=\"").Append(restrictRole);
+				Cursor keys = others.GetCursor();
+				while (keys.MoveNext())
 				{
-					string key = (string)keys.Lg();
-					text.Ft("\" ").Ft(key).Ft("=\"").Ft(others.M(key));
+					string key = (string)keys.GetCurrent();
+					text.Append("\" ").Append(key).Append("=\"").Append(others.Get(key));
 				}
-				text.Ft("\" ");
+				text.Append("\" ");
 				bool skip = validate == -1;
 				if (!skip)
 				{
-					text.Ft("validate=\"").Ft((validate == 1) ? "true" : "false").Ft("\" ");
+					text.Append("validate=\"").Append((validate == 1) ? "true" : "false").Append("\" ");
 				}
-				text.Ft(">");
+				text.Append(">");
 				ItemList children = this.definition.FH();
-				cursor = children.Y();
-				while (cursor.LH())
+				cursor = children.GetCursor();
+				while (cursor.MoveNext())
 				{
-					ItemDefinition child = (ItemDefinition)cursor.Lg();
+					ItemDefinition child = (ItemDefinition)cursor.GetCurrent();
 					skip = !(child.e is ItemWrapper);
 					if (!skip)
 					{
 						ItemWrapper wrapper = (ItemWrapper)child.e;
 						wrapper.g = true;
-						text.Ft(ItemWrapper.o(wrapper, null));
+						text.Append(ItemWrapper.o(wrapper, null));
 					}
 				}
-				text.Ft("</").Ft(GetName()).Ft(">");
+				text.Append("</").Append(GetName()).Append(">");
 				this.operation = new ServiceOperation(GetName(), Helpers.w(this.definition.i.cdl));
 				this.operation.Load(text.ToString());
 			}

@@ -53,58 +53,58 @@ namespace Twitter.Connector
 			String callback = GetCallback();
 			if (!Helpers.X(callback))
 			{
-				F.Ft(callback).Ft("(");
+				F.Append(callback).Append("(");
 			}
 
 			if (this.ODataVersion >= ODataFeedWriter.Version3)
 			{
 				if (this.ODataVersion >= ODataFeedWriter.Version4)
 				{
-					F.Ft("{\"@odata.context\":\"");
+					F.Append("{\"@odata.context\":\"");
 				}
 				else
 				{
-					F.Ft("{\"odata.metadata\":\"");
+					F.Append("{\"odata.metadata\":\"");
 				}
-				F.Ft(base.R).Ft("$metadata#").Ft(StringHelper.RT(bmx)).Ft("\",");
+				F.Append(base.R).Append("$metadata#").Append(StringHelper.StripBrackets(bmx)).Append("\",");
 				
 				string inlinecount = "";
 				string count = RequestInput.yO("odata:return_count", true);
 				if (this.ODataVersion < ODataFeedWriter.Version4)
 				{
 					String rtcount = RequestInput.yO("odata:inlinecount", true);
-					if (StringHelper.PG(rtcount, "allpages"))
+					if (StringHelper.EqualsOrdinal(rtcount, "allpages"))
 					{
 						inlinecount = "\"odata.count\":" + (count == null ? "0" : count) + ",";
 					}
 				}
 				else
 				{
-					if (StringHelper.PL(RequestInput.yO("odata:count", true), false) || !StringHelper.Ry(RequestInput.yO("odata:return_count", false)))
+					if (StringHelper.ParseBoolean(RequestInput.yO("odata:count", true), false) || !StringHelper.IsNullOrEmpty(RequestInput.yO("odata:return_count", false)))
 					{
 						inlinecount = "\"@odata.count\":" + (count == null ? "0" : count) + ",";
 					}
 				}
-				if (!StringHelper.Ry(inlinecount))
+				if (!StringHelper.IsNullOrEmpty(inlinecount))
 				{
-					F.Ft(inlinecount);
+					F.Append(inlinecount);
 				}
-				F.Ft("\"value\":[");
+				F.Append("\"value\":[");
 			}
             else
             {
                 if (this.ODataVersion == ODataFeedWriter.Version1)
                 {
-                    F.Ft("{\r\n");
-                    F.Ft("");
+                    F.Append("{\r\n");
+                    F.Append("");
                 }
                 else
                 {
-                    F.Ft("{\r\n");
-                    F.Ft("");
-                    F.Ft("\"results\": ");
+                    F.Append("{\r\n");
+                    F.Append("");
+                    F.Append("\"results\": ");
                 }
-                F.Ft("[");
+                F.Append("[");
             }
 
 		}
@@ -122,14 +122,14 @@ namespace Twitter.Connector
                 String callback = GetCallback();
                 if (!Helpers.X(callback))
                 {
-                    F.Ft(callback).Ft("(");
+                    F.Append(callback).Append("(");
                 }
             }
             if (this.rowCount > 0)
             {
-                F.Ft(", ");
+                F.Append(", ");
             }
-            F.Ft("{");
+            F.Append("{");
 
             if (W)
             {
@@ -137,17 +137,17 @@ namespace Twitter.Connector
                 {
                     if (this.ODataVersion >= ODataFeedWriter.Version4)
                     {
-                        F.Ft("\"@odata.context\":\"").Ft(base.R).Ft("$metadata#").Ft(StringHelper.RT(bmx)).Ft("/$entity\"");
+                        F.Append("\"@odata.context\":\"").Append(base.R).Append("$metadata#").Append(StringHelper.StripBrackets(bmx)).Append("/$entity\"");
                     }
                     else
                     {
-                        F.Ft("\"odata.metadata\":\"").Ft(base.R).Ft("$metadata#").Ft(StringHelper.RT(bmx)).Ft("/@Element\"");
+                        F.Append("\"odata.metadata\":\"").Append(base.R).Append("$metadata#").Append(StringHelper.StripBrackets(bmx)).Append("/@Element\"");
                     }
                     this.q();
                 }
                 else
                 {
-                    F.Ft("");
+                    F.Append("");
                 }
             }
 
@@ -165,7 +165,7 @@ namespace Twitter.Connector
 			for (int r = 1; r <= pRow.i("relationship:name"); r++)
 			{
                 relname = pRow.l("relationship:name", r);
-				tablename = StringHelper.Rp(relname);
+				tablename = StringHelper.ToLower(relname);
 				reltable = pRow.l("relationship:table", r);
 
 				// find the metadata fields
@@ -173,16 +173,16 @@ namespace Twitter.Connector
 				
 				// Find out what fields we should output for this type
                 ItemList mdfields = (ItemList)metadata.M(tablename + ":*");
-                if (mdfields.G() <= 0)
+                if (mdfields.Count() <= 0)
                 {
                     continue; // no need; nothing to do
                 }
 
                 // Filter out non select fields
-                StringCollection<String> selectFields = (StringCollection<String>)A.q(tablename);
+                StringCollection<String> selectFields = (StringCollection<String>)A.Get(tablename);
 
-                int count = StringHelper.Pm(pRow.h(tablename + "_count"), 0);
-                if (StringHelper.Ra(reltype) == 1) {
+                int count = StringHelper.ToInt(pRow.h(tablename + "_count"), 0);
+                if (StringHelper.ToInt(reltype) == 1) {
                     // is one
                     count = 1;
                 }
@@ -191,16 +191,16 @@ namespace Twitter.Connector
                     this.q();
                 }
 
-                F.Ft("\"").Ft(relname).Ft("\": ");
+                F.Append("\"").Append(relname).Append("\": ");
                 bool canbeempty = true;
                 TextBuilder bm = new TextBuilder();
                 // Loop through one or many
-                String[] columns = new String[mdfields.G()];
-                String[] values = new String[mdfields.G()];
-                String[] types = new String[mdfields.G()];
-                for (int m = 0; m < mdfields.G(); m++)
+                String[] columns = new String[mdfields.Count()];
+                String[] values = new String[mdfields.Count()];
+                String[] types = new String[mdfields.Count()];
+                for (int m = 0; m < mdfields.Count(); m++)
                 {
-					string fullname = mdfields.h(m).ToString();
+					string fullname = mdfields.Get(m).ToString();
                     if (selectFields != null && !selectFields.Contains(fullname))
                     {
                         continue;
@@ -213,19 +213,19 @@ namespace Twitter.Connector
 					}
 					columns[m] = fullname;
 					values[m] = metadata.yO(fullname, true);
-					types[m] = metadata.h(tablename + "_" + StringHelper2.S(fullname, tablename.Length + 1) + "_type");
+					types[m] = metadata.h(tablename + "_" + StringHelper2.Substring(fullname, tablename.Length + 1) + "_type");
                 }
 
                 for (int c = 0; c < count; c++)
                 {
-                    bm.Ft("{");
+                    bm.Append("{");
 
                     if (this.ODataVersion < ODataFeedWriter.Version3)
                     {
                         string key = pRow.l(tablename + "_key", (c + 1));
-                        if (!StringHelper.Ry(key))
+                        if (!StringHelper.IsNullOrEmpty(key))
                         {
-                            if (StringHelper.PB(pRow.l(tablename + "_key_type", (c + 1)), "string"))
+                            if (StringHelper.EqualsIgnoreCase(pRow.l(tablename + "_key_type", (c + 1)), "string"))
                             {
                                 key = "'" + key + "'";
                             }
@@ -237,7 +237,7 @@ namespace Twitter.Connector
                     }
 
 					bool first = false;
-					for (int a = 0; a < mdfields.G(); a++)
+					for (int a = 0; a < mdfields.Count(); a++)
 					{
 						// Check if we should output this column
 						if (null == columns[a])
@@ -247,7 +247,7 @@ namespace Twitter.Connector
 
 						// get a column value		
 						string value = pRow.h(columns[a] + "_" + c);
-                        if (canbeempty && !StringHelper.Ry(value)) {
+                        if (canbeempty && !StringHelper.IsNullOrEmpty(value)) {
                             canbeempty = false;
                         }
 
@@ -259,7 +259,7 @@ namespace Twitter.Connector
 						first = true;
 					}
 
-                    bm.Ft("}");
+                    bm.Append("}");
                     if (c < (count - 1))
                     {
                         U(bm);
@@ -268,24 +268,24 @@ namespace Twitter.Connector
 
                 if (!canbeempty)
                 {
-                    if (StringHelper.Ra(reltype) == 0)
+                    if (StringHelper.ToInt(reltype) == 0)
                     {
-                        F.Ft("[" ).Ft(bm).Ft("]");
+                        F.Append("[" ).Append(bm).Append("]");
                     }
                     else
                     {
-                        F.Ft(bm);
+                        F.Append(bm);
                     }
                 }
                 else
 				{
-                    if (StringHelper.Ra(reltype) == 0)
+                    if (StringHelper.ToInt(reltype) == 0)
                     {
-                        F.Ft("[]" );
+                        F.Append("[]" );
                     }
                     else 
                     {
-                        F.Ft("null");
+                        F.Append("null");
                     }
 				}
 				if (this.ODataVersion > ODataFeedWriter.Version2)
@@ -296,14 +296,14 @@ namespace Twitter.Connector
 			
 			bool foundOne = false;
 			ItemList srsrow = null;
-			Cursor i = (bnc) ? pRow.yZ(null, false).Y() : bna.C();
-			while (i.LH())
+			Cursor i = (bnc) ? pRow.yZ(null, false).GetCursor() : bna.GetCursor();
+			while (i.MoveNext())
 			{
-				string key = (string)i.Lg();
+				string key = (string)i.GetCurrent();
 				ODataFeedWriter.FeedColumn kv = p(key);
 
-				string tableName = StringHelper.Rp(kv.Y);
-				if (base.D.M() > 0 && !base.D.ContainsKey("*") && !base.D.ContainsKey(tableName))
+				string tableName = StringHelper.ToLower(kv.Y);
+				if (base.D.Count() > 0 && !base.D.ContainsKey("*") && !base.D.ContainsKey(tableName))
 				{
 					// ignore this pair because it's not something that the user has requested
 					// AND, the user has not asked for everything;
@@ -327,7 +327,7 @@ namespace Twitter.Connector
 				{
 					key = kv.Y;
 				}
-				this.q(key, type, (srsrow == null ? null : (string)srsrow.V(0)));
+				this.q(key, type, (srsrow == null ? null : (string)srsrow.Get(0)));
 
 				foundOne = true;
 			}
@@ -339,9 +339,9 @@ namespace Twitter.Connector
 
 			if (W && this.ODataVersion <= ODataFeedWriter.Version2)
 			{
-				F.Ft("}");
+				F.Append("}");
 			}
-			F.Ft("}");
+			F.Append("}");
 
             // Check to see if we need to flush
             this.j++;
@@ -367,28 +367,28 @@ namespace Twitter.Connector
 					string nexturl = U(pResultset);
 					if (Helpers.X(nexturl))
 					{
-						F.Ft("]}");
+						F.Append("]}");
 					}
 					else
 					{
-						F.Ft("],\r\n");
+						F.Append("],\r\n");
 						if (this.ODataVersion >= ODataFeedWriter.Version4)
 						{
-							F.Ft("\"@odata.nextLink\":\"");
+							F.Append("\"@odata.nextLink\":\"");
 						}
 						else
 						{
-							F.Ft("\"odata.nextLink\":\"");
+							F.Append("\"odata.nextLink\":\"");
 						}
-						F.Ft(nexturl).Ft("\"\r\n}");
+						F.Append(nexturl).Append("\"\r\n}");
 					}
 				}
 				else
 				{
-					F.Ft("\r\n]");
+					F.Append("\r\n]");
 					if (this.ODataVersion == ODataFeedWriter.Version1)
 					{
-						F.Ft("}");
+						F.Append("}");
 					}
 					else
 					{
@@ -399,7 +399,7 @@ namespace Twitter.Connector
 						}
 						if (!Helpers.X(nexturl))
 						{
-							F.Ft(",\r\n\"__next\": \"").Ft(nexturl).Ft("\"");
+							F.Append(",\r\n\"__next\": \"").Append(nexturl).Append("\"");
 						}
 
 						string count = RequestInput.yO("odata:count", true);
@@ -410,11 +410,11 @@ namespace Twitter.Connector
 
 						if (!Helpers.X(count))
 						{
-							F.Ft(",\r\n\"__count\": \"").Ft(count).Ft("\"");
+							F.Append(",\r\n\"__count\": \"").Append(count).Append("\"");
 						}
 
-						F.Ft("\r\n}\r\n");
-						F.Ft("}");
+						F.Append("\r\n}\r\n");
+						F.Append("}");
 					}
 				}
 
@@ -423,7 +423,7 @@ namespace Twitter.Connector
 			String callback = GetCallback();
 			if (!Helpers.X(callback))
 			{
-				F.Ft(");");
+				F.Append(");");
 			}
 
             WW(pResultset);
@@ -453,15 +453,15 @@ namespace Twitter.Connector
 
 		private void WriteMetadata(String name, String type, String uri, TextBuilder output)
 		{
-			output.Ft("\r\n\"").Ft(JsonPayloadWriter.MetadataKey).Ft("\": {\r\n");
+			output.Append("\r\n\"").Append(JsonPayloadWriter.MetadataKey).Append("\": {\r\n");
 
 			if (null != name)
 			{
-				if (StringHelper.Ry(uri))
+				if (StringHelper.IsNullOrEmpty(uri))
 				{
 					uri = C.ToString();
 				}
-				output.Ft("\"").Ft(JsonPayloadWriter.UriPropertyName).Ft("\": \"").Ft(name).Ft(uri).Ft("\"");
+				output.Append("\"").Append(JsonPayloadWriter.UriPropertyName).Append("\": \"").Append(name).Append(uri).Append("\"");
 			}
 
 			if (null != type)
@@ -470,17 +470,17 @@ namespace Twitter.Connector
 				{
 					U(output);
 				}
-				output.Ft("\"").Ft(JsonPayloadWriter.TypePropertyName).Ft("\": \"").Ft(type).Ft("\"\r\n");
+				output.Append("\"").Append(JsonPayloadWriter.TypePropertyName).Append("\": \"").Append(type).Append("\"\r\n");
 			}
 
-			output.Ft("}");
+			output.Append("}");
 		}
 
 		private void RemoveTrailingComma(TextBuilder SC)
 		{
-			if (StringHelper.PG(", ", StringHelper2.X(SC, SC.q() - ", ".Length)))
+			if (StringHelper.EqualsOrdinal(", ", StringHelper2.Substring(SC, SC.Length() - ", ".Length)))
 			{
-				SC.q(SC.q() - ", ".Length, SC.q());
+				SC.Remove(SC.Length() - ", ".Length, SC.Length());
 			}
 		}
 

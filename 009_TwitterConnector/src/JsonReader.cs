@@ -51,7 +51,7 @@ namespace Twitter.Connector
         /// <summary>The rows read so far.</summary>
         public IResultSink<ExecutionContext2> l() { return rows; }
 
-        public int p() { return rows.w(); }
+        public int p() { return rows.Count(); }
 
         /// <summary>Reads the rows at path without emitting them.</summary>
         public void E(string text, string path)
@@ -67,7 +67,7 @@ namespace Twitter.Connector
 
         private void Read(string text, ItemBag paging, string path, bool emit)
         {
-            if (StringHelper.Ry(text) || StringHelper.Ry(text.Trim()))
+            if (StringHelper.IsNullOrEmpty(text) || StringHelper.IsNullOrEmpty(text.Trim()))
                 return;
             object root = Parse(text);
 
@@ -76,7 +76,7 @@ namespace Twitter.Connector
             {
                 string v = ValueAt(root, p);
                 if (v != null)
-                    pagingValues.eP((string)paging.q(p), v);
+                    pagingValues.eP((string)paging.Get(p), v);
             }
 
             List<object> elements = new List<object>();
@@ -92,13 +92,13 @@ namespace Twitter.Connector
                 {
                     object node = Find(element, Segments(p), Segments(path).Length);
                     if (node != null)
-                        row.eP((string)elementMap.q(p), ValueText(node));
+                        row.eP((string)elementMap.Get(p), ValueText(node));
                 }
                 foreach (string p in aggregates.Keys)
                 {
                     object node = Find(element, Segments(p), Segments(path).Length);
                     if (node != null)
-                        row.eP((string)aggregates.q(p), "XML".Equals(aggregateFormat, StringComparison.OrdinalIgnoreCase) ? ToXml(Last(p), node) : ToJson(node));
+                        row.eP((string)aggregates.Get(p), "XML".Equals(aggregateFormat, StringComparison.OrdinalIgnoreCase) ? ToXml(Last(p), node) : ToJson(node));
                 }
                 row.X(pagingValues.i());
                 rows.Add(row);

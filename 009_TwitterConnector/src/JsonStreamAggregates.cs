@@ -23,9 +23,9 @@ namespace Twitter.Connector
         // tracking stops so later values cost nothing.
         pending=new ItemBag(e.M());
         Cursor d=e.C();
-        while (d.LH())
+        while (d.MoveNext())
          {
-          pending.E((string)d.Lg(), "");
+          pending.Add((string)d.GetCurrent(), "");
          }
         this.tracking=true;
        }
@@ -157,7 +157,7 @@ namespace Twitter.Connector
               scope.V();
              }
            }
-          else if (StringHelper.Ry(c) || !(U.D()==0 || U.D()==1))
+          else if (StringHelper.IsNullOrEmpty(c) || !(U.D()==0 || U.D()==1))
            {
             if (!scope.E())
              {
@@ -183,7 +183,7 @@ namespace Twitter.Connector
      {
       // A value that ends a keyed element inside a gathered scope is written only by its position,
       // not by its plain path.
-      if (this.IsKeyPending && StringHelper.Ry(c))
+      if (this.IsKeyPending && StringHelper.IsNullOrEmpty(c))
        {
         if (ClosingBracketSeen)
          {
@@ -197,7 +197,7 @@ namespace Twitter.Connector
        }
       else
        {
-        if (this.tracking && pending!=null && pending.M()>0)
+        if (this.tracking && pending!=null && pending.Count()>0)
          {
           string w=akf.U(ajv);
           if (pending.ContainsKey(w))
@@ -212,7 +212,7 @@ namespace Twitter.Connector
               pending.Remove(s);
              }
            }
-          if (pending.M()==0)
+          if (pending.Count()==0)
            {
             pending=null;
             this.tracking=false;

@@ -27,7 +27,7 @@ internal class ListDirectMessagesCommand: TwitterConnectorBase, ICommand, IResum
         {
         this.ListMessages(Connection.Wu());
       } catch(Exception ex) {
-      throw new ApiException(StringHelper.KL(ex));}
+      throw new ApiException(StringHelper.GetMessage(ex));}
 
       }
     /// <summary>
@@ -39,29 +39,29 @@ internal class ListDirectMessagesCommand: TwitterConnectorBase, ICommand, IResum
       string url = "https://api.twitter.com/1.1/direct_messages/events/list.json";
       ItemBag parameters = new ItemBag();
       // min_id is sent as since_id on every page, including cursor pages.
-      if(!StringHelper.Ry(Connection.WQ("min_id")))
+      if(!StringHelper.IsNullOrEmpty(Connection.WQ("min_id")))
         {
-        parameters.E("since_id",Connection.WQ("min_id"));
+        parameters.Add("since_id",Connection.WQ("min_id"));
         }
       // A paging cursor takes priority, and max_id is ignored whenever a nextpagetoken is present.
-      if(!StringHelper.Ry(Connection.WQ("nextpagetoken")))
+      if(!StringHelper.IsNullOrEmpty(Connection.WQ("nextpagetoken")))
         {
-        parameters.E("cursor",Connection.WQ("nextpagetoken"));
+        parameters.Add("cursor",Connection.WQ("nextpagetoken"));
         }
-      else if(!StringHelper.Ry(Connection.WQ("max_id")))
+      else if(!StringHelper.IsNullOrEmpty(Connection.WQ("max_id")))
         {
-        parameters.E("max_id",Connection.WQ("max_id"));
+        parameters.Add("max_id",Connection.WQ("max_id"));
         }
-      if(!StringHelper.Ry(Connection.WQ("include_entities")))
+      if(!StringHelper.IsNullOrEmpty(Connection.WQ("include_entities")))
         {
-        parameters.E("include_entities",Connection.WQ("include_entities"));
+        parameters.Add("include_entities",Connection.WQ("include_entities"));
         }
-      if(!StringHelper.Ry(Connection.WQ("skip_status")))
+      if(!StringHelper.IsNullOrEmpty(Connection.WQ("skip_status")))
         {
-        parameters.E("skip_status",Connection.WQ("skip_status"));
+        parameters.Add("skip_status",Connection.WQ("skip_status"));
         }
       // The page size is fixed at 50, and no input can override it.
-      parameters.E("count","50");
+      parameters.Add("count","50");
       RequestInfo request = new RequestInfo(input);
       RequestBuilder builder = new RequestBuilder(request);
       string response = ExecuteRequest(builder,request,input,"GET",url,parameters,null);
@@ -70,19 +70,19 @@ internal class ListDirectMessagesCommand: TwitterConnectorBase, ICommand, IResum
     public string Describe()
       {
       TextBuilder info = new TextBuilder();
-      info.Ft("<mirorel:info desc='Retrieves direct messages that have been received by the authenticated author.'>");
-      info.Ft(AuthInputs);
-      info.Ft("<input name='min_id' desc='Returns results with an ID greater than (that is, more recent than) the specified ID. There are limits to the number of Tweets which can be accessed through the API.' />");
-      info.Ft("<input name='max_id' desc='Returns results with an ID less than (that is, older than) or equal to the specified ID.' />");
-      info.Ft("<input name='nextpagetoken' desc='A universal token representing the next page of results. In this instance we use max_id.' />");
-      info.Ft("<input name='include_entities' desc='Whether or not to include entries.' values='true,false'/>");
-      info.Ft("<input name='skip_status' desc='When set to either true, t or 1 statuses will not be included in the returned user objects.' />");
-      info.Ft(CommonInputs);
-      info.Ft(DirectMessageSchema(""));
-      info.Ft(UserSchema("sender_"));
-      info.Ft(UserSchema("recipient_"));
-      info.Ft(EntitiesSchema(""));
-      info.Ft("</mirorel:info>");
+      info.Append("<mirorel:info desc='Retrieves direct messages that have been received by the authenticated author.'>");
+      info.Append(AuthInputs);
+      info.Append("<input name='min_id' desc='Returns results with an ID greater than (that is, more recent than) the specified ID. There are limits to the number of Tweets which can be accessed through the API.' />");
+      info.Append("<input name='max_id' desc='Returns results with an ID less than (that is, older than) or equal to the specified ID.' />");
+      info.Append("<input name='nextpagetoken' desc='A universal token representing the next page of results. In this instance we use max_id.' />");
+      info.Append("<input name='include_entities' desc='Whether or not to include entries.' values='true,false'/>");
+      info.Append("<input name='skip_status' desc='When set to either true, t or 1 statuses will not be included in the returned user objects.' />");
+      info.Append(CommonInputs);
+      info.Append(DirectMessageSchema(""));
+      info.Append(UserSchema("sender_"));
+      info.Append(UserSchema("recipient_"));
+      info.Append(EntitiesSchema(""));
+      info.Append("</mirorel:info>");
       string result = info.ToString();
       return result;
       }

@@ -13,12 +13,12 @@ namespace Twitter.Connector {
     public void Execute(IOperationContext context) {
       this.Context = context;
       this.Request = context.WA();
-      StringHelper.gI(context.Wu(), this.Request, false);
+      StringHelper.CopyValues(context.Wu(), this.Request, false);
       ConnectionHelper.ApplyConnectionSettings(context, this.Request);
 
       //normalize the callback url
-      if (!(StringHelper.Ry(this.Request.LL("callbackurl")) || "https://oauth.evdefen.com/oauth/".Equals(this.Request.LL("callbackurl"))
-        || StringHelper.Ry(this.Request.LL("state")) || this.Request.LL("callbackurl").IndexOf('?') != -1)) {
+      if (!(StringHelper.IsNullOrEmpty(this.Request.LL("callbackurl")) || "https://oauth.evdefen.com/oauth/".Equals(this.Request.LL("callbackurl"))
+        || StringHelper.IsNullOrEmpty(this.Request.LL("state")) || this.Request.LL("callbackurl").IndexOf('?') != -1)) {
         String curl = this.Request.LL("callbackurl");
         if (!curl.EndsWith("/"))
           curl += "/";
@@ -27,7 +27,7 @@ namespace Twitter.Connector {
       }
 
       //if it already has a token, skip the auth provider and assume it knows what it's doing
-      if (!StringHelper.Ry(this.Request.LL("token"))) {
+      if (!StringHelper.IsNullOrEmpty(this.Request.LL("token"))) {
         context.yL("secret_key", this.Request.LL("secret_key"));
         context.yL("access_token", this.Request.LL("token"));
         context.Ws();
@@ -45,8 +45,8 @@ namespace Twitter.Connector {
 
       // Rows collected through CollectResponse during the auth call are written out. When a token
       // was supplied, Rows stays empty and only the row above is written.
-      for (int index = 0; index < Rows.G(); index++) {
-        Item source = (Item) this.Rows.h(index);
+      for (int index = 0; index < Rows.Count(); index++) {
+        Item source = (Item) this.Rows.Get(index);
         Item target = ((RecordAdapter)(object) this.Context.Wn()).B();                    //write a new one
         target.X(source.i());
         this.Context.Ws();
@@ -57,16 +57,16 @@ namespace Twitter.Connector {
     /// <returns>The help XML for the stored procedure.</returns>
     public string GetDescription() {
       var builder = new TextBuilder();
-      builder.Ft("<mirorel:info                     desc='Gets the OAuth token from Facebook.'>");
-      builder.Ft("<input name='AuthMode'        description='The type of authentication mode to use. Use App for getting authentication tokens via a Windows forms app. Use Web for getting authentication tokens via a Web app.' />");
-      builder.Ft("<input name='AuthToken'       description='The auth token returned by GetOAuthAuthorizationUrl. Only required for the Web auth mode.'/>");
-      builder.Ft("<input name='AuthKey'         description='The AuthKey parameter returned by GetOAuthAuthorizationUrl. Only required for the Web auth mode.'/>");
-      builder.Ft("<input name='Scope'           description='A comma-separated list of permissions to request from the user. Please check the Facebook API for a list of available permissions.'/>");
-      builder.Ft("<input name='Callback_URL'    description='The URL the user will be redirected to after authorizing your application. Only needed when the auth mode is Web. Note that this must match the site URL and app domain you have specified in your Facebook app settings.'/>");
-      builder.Ft("<input name='Verifier'        description='The verifier returned from Facebook after the user has authorized your app to have access to their data. This value will be returned as a parameter to the to the callback URL in GetAuthURL.'/>");
-      builder.Ft("<output name='Token'          description='The access token used for communication with Facebook.'/>");
-      builder.Ft("<output name='Expires'        description='The remaining lifetime on the access token. A -1 denotes that it will not expire.'/>");
-      builder.Ft("</mirorel:info>");
+      builder.Append("<mirorel:info                     desc='Gets the OAuth token from Facebook.'>");
+      builder.Append("<input name='AuthMode'        description='The type of authentication mode to use. Use App for getting authentication tokens via a Windows forms app. Use Web for getting authentication tokens via a Web app.' />");
+      builder.Append("<input name='AuthToken'       description='The auth token returned by GetOAuthAuthorizationUrl. Only required for the Web auth mode.'/>");
+      builder.Append("<input name='AuthKey'         description='The AuthKey parameter returned by GetOAuthAuthorizationUrl. Only required for the Web auth mode.'/>");
+      builder.Append("<input name='Scope'           description='A comma-separated list of permissions to request from the user. Please check the Facebook API for a list of available permissions.'/>");
+      builder.Append("<input name='Callback_URL'    description='The URL the user will be redirected to after authorizing your application. Only needed when the auth mode is Web. Note that this must match the site URL and app domain you have specified in your Facebook app settings.'/>");
+      builder.Append("<input name='Verifier'        description='The verifier returned from Facebook after the user has authorized your app to have access to their data. This value will be returned as a parameter to the to the callback URL in GetAuthURL.'/>");
+      builder.Append("<output name='Token'          description='The access token used for communication with Facebook.'/>");
+      builder.Append("<output name='Expires'        description='The remaining lifetime on the access token. A -1 denotes that it will not expire.'/>");
+      builder.Append("</mirorel:info>");
       var help = builder.ToString();
       return help;
     }

@@ -28,7 +28,7 @@ internal class SendDirectMessageCommand: TwitterConnectorBase, ICommand
         {
         this.SendMessage(Connection.Wu());
       } catch(Exception ex) {
-      throw new ApiException(StringHelper.KL(ex));}
+      throw new ApiException(StringHelper.GetMessage(ex));}
 
       }
     /// <summary>
@@ -41,33 +41,33 @@ internal class SendDirectMessageCommand: TwitterConnectorBase, ICommand
       this.ConfigureAuthentication();
       string url = "https://api.twitter.com/1.1/direct_messages/events/new.json";
       ItemBag parameters = new ItemBag();
-      if(StringHelper.Ry(Connection.WQ("recipient_id")))
+      if(StringHelper.IsNullOrEmpty(Connection.WQ("recipient_id")))
         {
         throw ErrorMessages.CreateException("Direct Message Send","Either a recipient_id or recipient_screen_name must be specified when sending a direct message.", new object[0]);
         }
-      else if(!StringHelper.Ry(Connection.WQ("recipient_id")))
+      else if(!StringHelper.IsNullOrEmpty(Connection.WQ("recipient_id")))
         {
-        parameters.E("user_id",Connection.WQ("recipient_id"));
+        parameters.Add("user_id",Connection.WQ("recipient_id"));
         }
-      parameters.E("text",Connection.WQ("text"));
+      parameters.Add("text",Connection.WQ("text"));
       string mediaId = "";
       // A file path is uploaded first and its returned id is used. MediaId is read only when no
       // file path is given.
-      if(!StringHelper.Ry(Connection.WQ("MediaFilePath")))
+      if(!StringHelper.IsNullOrEmpty(Connection.WQ("MediaFilePath")))
         {
         ExecutionContext2[] uploads = Connection.Ie(new MediaUploadEndpoint(),Connection.Wu(),null);
-        if(!StringHelper.Ry(uploads[0].LL("MediaId")))
+        if(!StringHelper.IsNullOrEmpty(uploads[0].LL("MediaId")))
           {
           mediaId = uploads[0].LL("MediaId");
           }
         }
-      else if(!StringHelper.Ry(Connection.WQ("MediaId")))
+      else if(!StringHelper.IsNullOrEmpty(Connection.WQ("MediaId")))
         {
         mediaId = Connection.WQ("MediaId");
         }
-      if(!StringHelper.Ry(mediaId))
+      if(!StringHelper.IsNullOrEmpty(mediaId))
         {
-        parameters.E("media_id",mediaId);
+        parameters.Add("media_id",mediaId);
         }
       RequestInfo request = new RequestInfo(input);
       RequestBuilder builder = new RequestBuilder(request);
@@ -84,13 +84,13 @@ internal class SendDirectMessageCommand: TwitterConnectorBase, ICommand
       JsonBuilder json = new JsonBuilder();
       json.J(path + "/type","\"message_create\"");
       path += "/message_create";
-      json.J(path + "/target/recipient_id","\"" + parameters.q("user_id") + "\"");
-      json.J(path + "/message_data/text","\"" + EscapeJson(parameters.q("text") as string) + "\"");
-      if(!StringHelper.Ry((string)parameters.q("media_id")))
+      json.J(path + "/target/recipient_id","\"" + parameters.Get("user_id") + "\"");
+      json.J(path + "/message_data/text","\"" + EscapeJson(parameters.Get("text") as string) + "\"");
+      if(!StringHelper.IsNullOrEmpty((string)parameters.Get("media_id")))
         {
         path += "/message_data/attachment";
         json.J(path + "/type",   "\"media\"");
-        json.J(path + "/media/id","\"" + parameters.q("media_id") + "\"");
+        json.J(path + "/media/id","\"" + parameters.Get("media_id") + "\"");
         }
       string body = json.ToString();
       return body;
@@ -120,17 +120,17 @@ internal class SendDirectMessageCommand: TwitterConnectorBase, ICommand
     public string Describe()
       {
       TextBuilder info = new TextBuilder();
-      info.Ft("<mirorel:info desc='Sends a direct message from the authenticated user.'>");
-      info.Ft(AuthInputs);
-      info.Ft("<input name='recipient_screen_name' desc='The Twitter screen name to send the message to.' />");
-      info.Ft("<input name='recipient_id' desc='The Twitter id to send the message to.' />");
-      info.Ft("<input name='text' required='true' desc='The text of the message to send.' />");
-      info.Ft(CommonInputs);
-      info.Ft(DirectMessageSchema(""));
-      info.Ft(UserSchema("sender_"));
-      info.Ft(UserSchema("recipient_"));
-      info.Ft(EntitiesSchema(""));
-      info.Ft("</mirorel:info>");
+      info.Append("<mirorel:info desc='Sends a direct message from the authenticated user.'>");
+      info.Append(AuthInputs);
+      info.Append("<input name='recipient_screen_name' desc='The Twitter screen name to send the message to.' />");
+      info.Append("<input name='recipient_id' desc='The Twitter id to send the message to.' />");
+      info.Append("<input name='text' required='true' desc='The text of the message to send.' />");
+      info.Append(CommonInputs);
+      info.Append(DirectMessageSchema(""));
+      info.Append(UserSchema("sender_"));
+      info.Append(UserSchema("recipient_"));
+      info.Append(EntitiesSchema(""));
+      info.Append("</mirorel:info>");
       string result = info.ToString();
       return result;
       }

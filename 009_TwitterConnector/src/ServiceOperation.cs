@@ -38,10 +38,10 @@ namespace Twitter.Connector
 		private TextBuilder BuildExcelRow(string name, string value)
 		{
 			TextBuilder row = new TextBuilder();
-			row.Ft("\n   <Row ss:AutoFitHeight='0'>");
-			row.Ft("\n    <Cell><Data ss:Type='String'>" + Helpers.o(name) + "</Data></Cell>");
-			row.Ft("\n    <Cell><Data ss:Type='String'>" + Helpers.o(value) + "</Data></Cell>");
-			row.Ft("\n   </Row>");
+			row.Append("\n   <Row ss:AutoFitHeight='0'>");
+			row.Append("\n    <Cell><Data ss:Type='String'>" + Helpers.o(name) + "</Data></Cell>");
+			row.Append("\n    <Cell><Data ss:Type='String'>" + Helpers.o(value) + "</Data></Cell>");
+			row.Append("\n   </Row>");
 			return row;
 		}
 
@@ -57,11 +57,11 @@ namespace Twitter.Connector
 			text = text + " " + FormatLabel("Name") + GetOperationName() + "\n";
 			text = text + " " + FormatLabel("Description") + Description + "\n";
 			text = text + " " + FormatLabel("Methods") + Methods + "\n";
-			if(Attributes.G() == 0)
+			if(Attributes.Count() == 0)
 			{
-				for(int i = 0; i < Inputs.G(); i++)
+				for(int i = 0; i < Inputs.Count(); i++)
 				{
-					OperationArgument argument = (OperationArgument)Inputs.V(i);
+					OperationArgument argument = (OperationArgument)Inputs.Get(i);
 					if(argument.j)
 					{
 						hasRequired = true;
@@ -85,26 +85,26 @@ namespace Twitter.Connector
 					text += "\n---------------------------\n\n";
 					text += optional;
 				}
-				for(int i = 0; i < Outputs.G(); i++)
+				for(int i = 0; i < Outputs.Count(); i++)
 				{
 					if(i == 0)
 					{
 						text += "\n Output Attributes ";
 						text += "\n-------------------\n\n";
 					}
-					text += FormatArgument((OperationArgument)Outputs.V(i));
+					text += FormatArgument((OperationArgument)Outputs.Get(i));
 				}
 			}
 			else
 			{
-				for(int i = 0; i < Attributes.G(); i++)
+				for(int i = 0; i < Attributes.Count(); i++)
 				{
 					if(i == 0)
 					{
 						text += "\n Data Attributes ";
 						text += "\n-------------------\n\n";
 					}
-					text += FormatArgument((OperationArgument)Attributes.V(i));
+					text += FormatArgument((OperationArgument)Attributes.Get(i));
 				}
 			}
 			return text;
@@ -114,7 +114,7 @@ namespace Twitter.Connector
 		{
 			ItemList names = new ItemList();
 			ItemList values = new ItemList();
-			int columns = Outputs.G();
+			int columns = Outputs.Count();
 			if(columns == 0)
 			{
 				columns = 10;
@@ -123,18 +123,18 @@ namespace Twitter.Connector
 			string postString = "";
 			bool first = true;
 			ItemList keys = input.M("*");
-			for(int i = 0; i < keys.G(); i++)
+			for(int i = 0; i < keys.Count(); i++)
 			{
-				string key = (string)keys.V(i);
+				string key = (string)keys.Get(i);
 				if(key.StartsWith("@"))
 				{
 					continue;
 				}
 				ItemList keyValues = input.yQ(key, true);
-				for(int j = 0; j < keyValues.G(); j++)
+				for(int j = 0; j < keyValues.Count(); j++)
 				{
 					names.Add(key);
-					values.Add((string)keyValues.V(j));
+					values.Add((string)keyValues.Get(j));
 					if(!first)
 					{
 						postString += "&amp;";
@@ -144,9 +144,9 @@ namespace Twitter.Connector
 					first = false;
 				}
 			}
-			for(int i = 0; i < Inputs.G(); i++)
+			for(int i = 0; i < Inputs.Count(); i++)
 			{
-				OperationArgument argument = (OperationArgument)Inputs.V(i);
+				OperationArgument argument = (OperationArgument)Inputs.Get(i);
 				KnownAttribute attribute = Helpers.hV(argument.f);
 				if(attribute == null || attribute.bls || attribute.t)
 				{
@@ -170,90 +170,90 @@ namespace Twitter.Connector
 				postString = postString + encodedName + "=[&quot;" + encodedName + "&quot;,&quot;" + encodedName + "&quot;]";
 				first = false;
 			}
-			int resultRow = names.G() + 4;
+			int resultRow = names.Count() + 4;
 			TextBuilder sheet = new TextBuilder();
-			sheet.Ft("\n<?xml version='1.0'?>");
-			sheet.Ft("\n<?mso-application progid='Excel.Sheet'?>");
-			sheet.Ft("\n<Workbook xmlns='urn:schemas-microsoft-com:office:spreadsheet'");
-			sheet.Ft("\n xmlns:o='urn:schemas-microsoft-com:office:office'");
-			sheet.Ft("\n xmlns:x='urn:schemas-microsoft-com:office:excel'");
-			sheet.Ft("\n xmlns:ss='urn:schemas-microsoft-com:office:spreadsheet'");
-			sheet.Ft("");
-			sheet.Ft("\n <DocumentProperties xmlns='urn:schemas-microsoft-com:office:office'>");
-			sheet.Ft("\n  <Author>MelmeTro Excel Generator</Author>");
-			sheet.Ft("\n  <LastAuthor>MelmeTro Excel Generator</LastAuthor>");
-			sheet.Ft("\n  <Created>" + Helpers.o() + "</Created>");
-			sheet.Ft("\n  <Company>MelmeTro</Company>");
-			sheet.Ft("\n  <Version>12.00</Version>");
-			sheet.Ft("\n </DocumentProperties>");
-			sheet.Ft("\n <Styles>");
-			sheet.Ft("\n  <Style ss:ID='s82'>");
-			sheet.Ft("\n   <Borders>");
-			sheet.Ft("\n    <Border ss:Position='Bottom' ss:LineStyle='Continuous' ss:Weight='1' />");
-			sheet.Ft("\n   </Borders>");
-			sheet.Ft("\n   <Font ss:FontName='Calibri' x:Family='Swiss' ss:Size='11' ss:Color='#000000' ss:Bold='1'/>");
-			sheet.Ft("\n  </Style>");
-			sheet.Ft("\n  <Style ss:ID='s83'>");
-			sheet.Ft("\n   <Borders>");
-			sheet.Ft("\n    <Border ss:Position='Bottom' ss:LineStyle='Continuous' ss:Weight='1' />");
-			sheet.Ft("\n   </Borders>");
-			sheet.Ft("\n   <Font ss:FontName='Calibri' x:Family='Swiss' ss:Size='11' ss:Color='#000000' ss:Italic='1'/>");
-			sheet.Ft("\n  </Style>");
-			sheet.Ft("\n </Styles>");
-			sheet.Ft("\n");
-			sheet.Ft("\n <Worksheet ss:Name='" + GetOperationName() + "'>");
-			sheet.Ft("\n  <Names>");
-			sheet.Ft("\n   <NamedRange ss:Name='MelmeTro_Result_Range' ss:RefersTo='=" + GetOperationName() + "!R" + resultRow + "C1:R" + resultRow + "C" + columns + "'/>");
-			sheet.Ft("\n  </Names>");
-			sheet.Ft("\n  <Table ss:ExpandedColumnCount='40' ss:ExpandedRowCount='80' x:FullColumns='1' x:FullRows='1' ss:DefaultRowHeight='15'>");
-			for(int i = 0; i < names.G(); i++)
+			sheet.Append("\n<?xml version='1.0'?>");
+			sheet.Append("\n<?mso-application progid='Excel.Sheet'?>");
+			sheet.Append("\n<Workbook xmlns='urn:schemas-microsoft-com:office:spreadsheet'");
+			sheet.Append("\n xmlns:o='urn:schemas-microsoft-com:office:office'");
+			sheet.Append("\n xmlns:x='urn:schemas-microsoft-com:office:excel'");
+			sheet.Append("\n xmlns:ss='urn:schemas-microsoft-com:office:spreadsheet'");
+			sheet.Append("");
+			sheet.Append("\n <DocumentProperties xmlns='urn:schemas-microsoft-com:office:office'>");
+			sheet.Append("\n  <Author>MelmeTro Excel Generator</Author>");
+			sheet.Append("\n  <LastAuthor>MelmeTro Excel Generator</LastAuthor>");
+			sheet.Append("\n  <Created>" + Helpers.o() + "</Created>");
+			sheet.Append("\n  <Company>MelmeTro</Company>");
+			sheet.Append("\n  <Version>12.00</Version>");
+			sheet.Append("\n </DocumentProperties>");
+			sheet.Append("\n <Styles>");
+			sheet.Append("\n  <Style ss:ID='s82'>");
+			sheet.Append("\n   <Borders>");
+			sheet.Append("\n    <Border ss:Position='Bottom' ss:LineStyle='Continuous' ss:Weight='1' />");
+			sheet.Append("\n   </Borders>");
+			sheet.Append("\n   <Font ss:FontName='Calibri' x:Family='Swiss' ss:Size='11' ss:Color='#000000' ss:Bold='1'/>");
+			sheet.Append("\n  </Style>");
+			sheet.Append("\n  <Style ss:ID='s83'>");
+			sheet.Append("\n   <Borders>");
+			sheet.Append("\n    <Border ss:Position='Bottom' ss:LineStyle='Continuous' ss:Weight='1' />");
+			sheet.Append("\n   </Borders>");
+			sheet.Append("\n   <Font ss:FontName='Calibri' x:Family='Swiss' ss:Size='11' ss:Color='#000000' ss:Italic='1'/>");
+			sheet.Append("\n  </Style>");
+			sheet.Append("\n </Styles>");
+			sheet.Append("\n");
+			sheet.Append("\n <Worksheet ss:Name='" + GetOperationName() + "'>");
+			sheet.Append("\n  <Names>");
+			sheet.Append("\n   <NamedRange ss:Name='MelmeTro_Result_Range' ss:RefersTo='=" + GetOperationName() + "!R" + resultRow + "C1:R" + resultRow + "C" + columns + "'/>");
+			sheet.Append("\n  </Names>");
+			sheet.Append("\n  <Table ss:ExpandedColumnCount='40' ss:ExpandedRowCount='80' x:FullColumns='1' x:FullRows='1' ss:DefaultRowHeight='15'>");
+			for(int i = 0; i < names.Count(); i++)
 			{
 				if(i == 0)
 				{
-					sheet.Ft("\n   <Row ss:AutoFitHeight='0'>");
-					sheet.Ft("\n    <Cell ss:StyleID='s82'><Data ss:Type='String'>Input Parameters</Data></Cell>");
-					sheet.Ft("\n    <Cell ss:StyleID='s83'><Data ss:Type='String'>(Please enable data connections to retrieve data from the service.)</Data></Cell>");
+					sheet.Append("\n   <Row ss:AutoFitHeight='0'>");
+					sheet.Append("\n    <Cell ss:StyleID='s82'><Data ss:Type='String'>Input Parameters</Data></Cell>");
+					sheet.Append("\n    <Cell ss:StyleID='s83'><Data ss:Type='String'>(Please enable data connections to retrieve data from the service.)</Data></Cell>");
 					for(int cell = 0; cell < 25; cell++)
 					{
-						sheet.Ft("\n    <Cell ss:StyleID='s83'/>");
+						sheet.Append("\n    <Cell ss:StyleID='s83'/>");
 					}
-					sheet.Ft("\n   </Row>");
+					sheet.Append("\n   </Row>");
 				}
-				sheet.Ft(BuildExcelRow((string)names.V(i), (string)values.V(i)));
+				sheet.Append(BuildExcelRow((string)names.Get(i), (string)values.Get(i)));
 			}
-			sheet.Ft("\n  </Table>");
-			sheet.Ft("\n  <QueryTable xmlns='urn:schemas-microsoft-com:office:excel'>");
-			sheet.Ft("\n   <RefreshOnFileOpen/>");
-			sheet.Ft("\n   <Name>MelmeTro_Result_Range</Name>");
-			sheet.Ft("\n   <AutoFormatFont/>");
-			sheet.Ft("\n   <AutoFormatPattern/>");
-			sheet.Ft("\n   <QuerySource>");
-			sheet.Ft("\n    <QueryType>Web</QueryType>");
-			sheet.Ft("\n    <EnableRedirections/>");
-			sheet.Ft("\n    <RefreshedInXl9/>");
-			sheet.Ft("\n    <URLString x:HRef='" + url + "'/>");
-			sheet.Ft("\n    <WebPostString>" + postString + "</WebPostString>");
-			sheet.Ft("\n    <HTMLTables>");
-			sheet.Ft("\n     <Number>1</Number>");
-			sheet.Ft("\n    </HTMLTables>");
-			sheet.Ft("\n    <VersionLastEdit>3</VersionLastEdit>");
-			sheet.Ft("\n    <VersionLastRefresh>3</VersionLastRefresh>");
-			for(int i = 0; i < names.G(); i++)
+			sheet.Append("\n  </Table>");
+			sheet.Append("\n  <QueryTable xmlns='urn:schemas-microsoft-com:office:excel'>");
+			sheet.Append("\n   <RefreshOnFileOpen/>");
+			sheet.Append("\n   <Name>MelmeTro_Result_Range</Name>");
+			sheet.Append("\n   <AutoFormatFont/>");
+			sheet.Append("\n   <AutoFormatPattern/>");
+			sheet.Append("\n   <QuerySource>");
+			sheet.Append("\n    <QueryType>Web</QueryType>");
+			sheet.Append("\n    <EnableRedirections/>");
+			sheet.Append("\n    <RefreshedInXl9/>");
+			sheet.Append("\n    <URLString x:HRef='" + url + "'/>");
+			sheet.Append("\n    <WebPostString>" + postString + "</WebPostString>");
+			sheet.Append("\n    <HTMLTables>");
+			sheet.Append("\n     <Number>1</Number>");
+			sheet.Append("\n    </HTMLTables>");
+			sheet.Append("\n    <VersionLastEdit>3</VersionLastEdit>");
+			sheet.Append("\n    <VersionLastRefresh>3</VersionLastRefresh>");
+			for(int i = 0; i < names.Count(); i++)
 			{
-				string name = (string)names.V(i);
-				sheet.Ft("\n    <Parameter>");
-				sheet.Ft("\n     <Name>" + Helpers.o(name) + (i + 1) + "</Name>");
-				sheet.Ft("\n     <SQLType>Character</SQLType>");
-				sheet.Ft("\n     <ParameterType>Formula</ParameterType>");
-				sheet.Ft("\n     <Formula>" + GetOperationName() + "!R" + (i + 2) + "C2</Formula>");
-				sheet.Ft("\n     <NonDefaultName/>");
-				sheet.Ft("\n     <RefreshOnChange/>");
-				sheet.Ft("\n    </Parameter>");
+				string name = (string)names.Get(i);
+				sheet.Append("\n    <Parameter>");
+				sheet.Append("\n     <Name>" + Helpers.o(name) + (i + 1) + "</Name>");
+				sheet.Append("\n     <SQLType>Character</SQLType>");
+				sheet.Append("\n     <ParameterType>Formula</ParameterType>");
+				sheet.Append("\n     <Formula>" + GetOperationName() + "!R" + (i + 2) + "C2</Formula>");
+				sheet.Append("\n     <NonDefaultName/>");
+				sheet.Append("\n     <RefreshOnChange/>");
+				sheet.Append("\n    </Parameter>");
 			}
-			sheet.Ft("\n   </QuerySource>");
-			sheet.Ft("\n  </QueryTable>");
-			sheet.Ft("\n </Worksheet>");
-			sheet.Ft("\n</Workbook>");
+			sheet.Append("\n   </QuerySource>");
+			sheet.Append("\n  </QueryTable>");
+			sheet.Append("\n </Worksheet>");
+			sheet.Append("\n</Workbook>");
 			return sheet.ToString();
 		}
 
@@ -265,16 +265,16 @@ namespace Twitter.Connector
 			{
 				title = GetOperationName();
 			}
-			html.Ft(HtmlBuilder.B(title));
-			html.Ft("<div data-role=\"page\">\n  <div data-role=\"header\">\n");
-			html.Ft("    <h1>").Ft(title).Ft("</h1>\n");
-			html.Ft("  </div>\n");
-			html.Ft("  <p>").Ft(Description).Ft("</p>\n");
+			html.Append(HtmlBuilder.B(title));
+			html.Append("<div data-role=\"page\">\n  <div data-role=\"header\">\n");
+			html.Append("    <h1>").Append(title).Append("</h1>\n");
+			html.Append("  </div>\n");
+			html.Append("  <p>").Append(Description).Append("</p>\n");
 			TextBuilder required = new TextBuilder();
 			TextBuilder optional = new TextBuilder();
-			for(int i = 0; i < Inputs.G(); i++)
+			for(int i = 0; i < Inputs.Count(); i++)
 			{
-				OperationArgument argument = (OperationArgument)Inputs.V(i);
+				OperationArgument argument = (OperationArgument)Inputs.Get(i);
 				KnownAttribute attribute = Helpers.hV(argument.f);
 				if(attribute == null || attribute.bls || attribute.t)
 				{
@@ -283,27 +283,27 @@ namespace Twitter.Connector
 				string field = HtmlBuilder.i(argument.f, "id" + i, argument.V, argument.J, argument.L, argument.B);
 				if(argument.j)
 				{
-					required.Ft(field);
+					required.Append(field);
 				}
 				else
 				{
-					optional.Ft(field);
+					optional.Append(field);
 				}
 			}
-			html.Ft("  <form action=\"").Ft(Helpers.i() + "?@phone").Ft("\" method=\"post\">\n");
-			if(required.q() > 0)
+			html.Append("  <form action=\"").Append(Helpers.i() + "?@phone").Append("\" method=\"post\">\n");
+			if(required.Length() > 0)
 			{
-				html.Ft("    <h3>Required Parameters</h3>\n");
-				html.Ft(required);
+				html.Append("    <h3>Required Parameters</h3>\n");
+				html.Append(required);
 			}
-			if(optional.q() > 0)
+			if(optional.Length() > 0)
 			{
-				html.Ft("    <div data-role=\"collapsible\" data-collapsed=\"true\">\n      <h3>Optional Parameters</h3>\n");
-				html.Ft(optional);
-				html.Ft("</div>\n");
+				html.Append("    <div data-role=\"collapsible\" data-collapsed=\"true\">\n      <h3>Optional Parameters</h3>\n");
+				html.Append(optional);
+				html.Append("</div>\n");
 			}
-			html.Ft("    <div data-role=\"fieldcontain\">\n      <button type=\"submit\" data-theme=\"a\">Submit</button>\n    </div>\n  </form>\n");
-			html.Ft(HtmlBuilder.E());
+			html.Append("    <div data-role=\"fieldcontain\">\n      <button type=\"submit\" data-theme=\"a\">Submit</button>\n    </div>\n  </form>\n");
+			html.Append(HtmlBuilder.E());
 			return html.ToString();
 		}
 
@@ -433,22 +433,22 @@ namespace Twitter.Connector
 					output.eb("info:connection", Connection);
 					output.eb("info:restrictuser", RestrictUser);
 					output.eb("info:restrictrole", RestrictRole);
-					Cursor cursor = OtherInfo.C();
-					while(cursor.LH())
+					Cursor cursor = OtherInfo.GetCursor();
+					while(cursor.MoveNext())
 					{
-						string key = (string)cursor.Lg();
-						string value = (string)OtherInfo.q(key);
+						string key = (string)cursor.GetCurrent();
+						string value = (string)OtherInfo.Get(key);
 						output.eb("other:" + key, value);
 					}
 					context.InvokeCallback(output);
 				}
 				ItemList dataNames = new ItemList();
-				if(Attributes.G() != 0)
+				if(Attributes.Count() != 0)
 				{
-					for(int i = 0; i < Attributes.G(); i++)
+					for(int i = 0; i < Attributes.Count(); i++)
 					{
 						output.Le("*");
-						OperationArgument argument = (OperationArgument)Attributes.V(i);
+						OperationArgument argument = (OperationArgument)Attributes.Get(i);
 						if(!Helpers.aj(argument.f, NameFilter))
 						{
 							continue;
@@ -471,16 +471,16 @@ namespace Twitter.Connector
 						output.eb("info:scale", argument.S);
 						output.eb("info:references", argument.y);
 						output.eb("info:relationships", argument.p);
-						if(argument.B != null && argument.B.G() > 0)
+						if(argument.B != null && argument.B.Count() > 0)
 						{
 							output.eI("info:value", argument.B);
 						}
 						output.eb("info:default", argument.J);
-						Cursor cursor = argument.u.C();
-						while(cursor.LH())
+						Cursor cursor = argument.u.GetCursor();
+						while(cursor.MoveNext())
 						{
-							string key = (string)cursor.Lg();
-							string value = (string)argument.u.q(key);
+							string key = (string)cursor.GetCurrent();
+							string value = (string)argument.u.Get(key);
 							output.eb("other:" + key, value);
 						}
 						context.InvokeCallback(output);
@@ -488,10 +488,10 @@ namespace Twitter.Connector
 				}
 				if(Format == ModeFull || Format == ModeNoInputs)
 				{
-					for(int i = 0; i < Inputs.G(); i++)
+					for(int i = 0; i < Inputs.Count(); i++)
 					{
 						output.Le("*");
-						OperationArgument argument = (OperationArgument)Inputs.V(i);
+						OperationArgument argument = (OperationArgument)Inputs.Get(i);
 						if(!Helpers.aj(argument.f, NameFilter) || dataNames.Contains(argument.f))
 						{
 							continue;
@@ -506,30 +506,30 @@ namespace Twitter.Connector
 						output.eb("info:style", argument.V);
 						output.eb("info:other", argument.q);
 						output.eb("info:alias", argument.K);
-						if(argument.B != null && argument.B.G() > 0)
+						if(argument.B != null && argument.B.Count() > 0)
 						{
 							output.eI("info:value", argument.B);
 						}
 						output.eb("info:default", argument.J);
-						Cursor cursor = argument.u.C();
-						while(cursor.LH())
+						Cursor cursor = argument.u.GetCursor();
+						while(cursor.MoveNext())
 						{
-							string key = (string)cursor.Lg();
-							string value = (string)argument.u.q(key);
+							string key = (string)cursor.GetCurrent();
+							string value = (string)argument.u.Get(key);
 							output.eb("other:" + key, value);
 						}
 						context.InvokeCallback(output);
 					}
 				}
-				if(Attributes.G() == 0)
+				if(Attributes.Count() == 0)
 				{
 					if(Format == ModeFull || Format == ModeNoNamespaces)
 					{
-						for(int i = 0; i < NamespacePrefixes.G(); i++)
+						for(int i = 0; i < NamespacePrefixes.Count(); i++)
 						{
 							output.Le("*");
-							string prefix = (string)NamespacePrefixes.V(i);
-							string uri = (string)NamespaceUris.V(i);
+							string prefix = (string)NamespacePrefixes.Get(i);
+							string uri = (string)NamespaceUris.Get(i);
 							output.eb("info:prefix", prefix);
 							output.eb("info:namespace", uri);
 							output.eb("info:type", "namespace");
@@ -538,10 +538,10 @@ namespace Twitter.Connector
 					}
 					if(Format == ModeFull || Format == ModeNoOutputs)
 					{
-						for(int i = 0; i < Outputs.G(); i++)
+						for(int i = 0; i < Outputs.Count(); i++)
 						{
 							output.Le("*");
-							OperationArgument argument = (OperationArgument)Outputs.V(i);
+							OperationArgument argument = (OperationArgument)Outputs.Get(i);
 							if(!Helpers.aj(argument.f, NameFilter))
 							{
 								continue;
@@ -551,12 +551,12 @@ namespace Twitter.Connector
 							int colon = localName.IndexOf(':');
 							if(colon != -1)
 							{
-								prefix = StringHelper2.N(localName, 0, colon);
-								localName = StringHelper2.S(localName, colon + 1);
+								prefix = StringHelper2.Substring(localName, 0, colon);
+								localName = StringHelper2.Substring(localName, colon + 1);
 							}
-							else if(NamespacePrefixes.G() > 0)
+							else if(NamespacePrefixes.Count() > 0)
 							{
-								prefix = (string)NamespacePrefixes.V(0);
+								prefix = (string)NamespacePrefixes.Get(0);
 							}
 							output.eb("info:type", "output");
 							output.eb("info:name", ((prefix.Length == 0) ? "" : (prefix + ":")) + localName);
@@ -569,24 +569,24 @@ namespace Twitter.Connector
 							if(!Helpers.X(prefix))
 							{
 								int index = 0;
-								for(; index < NamespacePrefixes.G(); index++)
+								for(; index < NamespacePrefixes.Count(); index++)
 								{
-									if(prefix.Equals((string)NamespacePrefixes.V(index)))
+									if(prefix.Equals((string)NamespacePrefixes.Get(index)))
 									{
-										output.eb("info:ns", (string)NamespaceUris.V(index));
+										output.eb("info:ns", (string)NamespaceUris.Get(index));
 										break;
 									}
 								}
-								if(index == NamespacePrefixes.G())
+								if(index == NamespacePrefixes.Count())
 								{
 									output.eb("info:ns", "http://www.connector.example/ns/v2/anonymous/");
 								}
 							}
-							Cursor cursor = argument.u.C();
-							while(cursor.LH())
+							Cursor cursor = argument.u.GetCursor();
+							while(cursor.MoveNext())
 							{
-								string key = (string)cursor.Lg();
-								string value = (string)argument.u.q(key);
+								string key = (string)cursor.GetCurrent();
+								string value = (string)argument.u.Get(key);
 								output.eb("other:" + key, value);
 							}
 							context.InvokeCallback(output);
@@ -619,9 +619,9 @@ namespace Twitter.Connector
 			xml = xml + "\n\t\t\t scrolling=\"" + scrolling + "\">";
 			xml = xml + "\n\t\t\t<Icon>" + icon + "</Icon>";
 			xml += "\n\t\t</ModulePrefs>";
-			for(int i = 0; i < Inputs.G(); i++)
+			for(int i = 0; i < Inputs.Count(); i++)
 			{
-				OperationArgument argument = (OperationArgument)Inputs.V(i);
+				OperationArgument argument = (OperationArgument)Inputs.Get(i);
 				string dataType = "string";
 				string required = "false";
 				string enumValues = "";
@@ -629,11 +629,11 @@ namespace Twitter.Connector
 				{
 					required = "true";
 				}
-				if(argument.B != null && argument.B.G() > 0)
+				if(argument.B != null && argument.B.Count() > 0)
 				{
-					for(int j = 0; j < argument.B.G(); j++)
+					for(int j = 0; j < argument.B.Count(); j++)
 					{
-						enumValues = enumValues + "\n\t\t\t<EnumValue value=\"" + argument.B.V(j) + "\"/>";
+						enumValues = enumValues + "\n\t\t\t<EnumValue value=\"" + argument.B.Get(j) + "\"/>";
 					}
 					dataType = "enum";
 				}
@@ -668,9 +668,9 @@ namespace Twitter.Connector
 			ItemDefinition definition = parser.cda;
 			if(element.Equals("info"))
 			{
-				for(int i = 0; i < definition.W.G(); i++)
+				for(int i = 0; i < definition.W.Count(); i++)
 				{
-					AttributeNode node = (AttributeNode)definition.W.V(i);
+					AttributeNode node = (AttributeNode)definition.W.Get(i);
 					string key = node.V().ToLower();
 					string value = node.C();
 					if(key.StartsWith("desc"))
@@ -693,15 +693,15 @@ namespace Twitter.Connector
 					{
 						Link = value;
 					}
-					else if(StringHelper2.V(key, "strict"))
+					else if(StringHelper2.EqualsIgnoreCase(key, "strict"))
 					{
 						Strict = value.ToLower().Equals("true");
 					}
-					else if(StringHelper2.V(key, "treatas"))
+					else if(StringHelper2.EqualsIgnoreCase(key, "treatas"))
 					{
 						TreatAs = value;
 					}
-					else if(StringHelper2.V(key, "keywords"))
+					else if(StringHelper2.EqualsIgnoreCase(key, "keywords"))
 					{
 						Keywords = value;
 					}
@@ -709,44 +709,44 @@ namespace Twitter.Connector
 					{
 						Properties = value;
 					}
-					else if(StringHelper2.V(key, "validate"))
+					else if(StringHelper2.EqualsIgnoreCase(key, "validate"))
 					{
 						Validate = value.ToLower().Equals("true") ? 1 : 0;
 					}
-					else if(StringHelper2.V(key, "compileoptions"))
+					else if(StringHelper2.EqualsIgnoreCase(key, "compileoptions"))
 					{
 						compileOptions = ParseCompileOptions(value);
 					}
-					else if(StringHelper2.V(key, "connection"))
+					else if(StringHelper2.EqualsIgnoreCase(key, "connection"))
 					{
 						Connection = value;
 					}
-					else if(StringHelper2.V(key, "restrictuser"))
+					else if(StringHelper2.EqualsIgnoreCase(key, "restrictuser"))
 					{
 						RestrictUser = value;
 					}
-					else if(StringHelper2.V(key, "restrictrole"))
+					else if(StringHelper2.EqualsIgnoreCase(key, "restrictrole"))
 					{
 						RestrictRole = value;
 					}
 					else if(node.B().Equals("other"))
 					{
-						OtherInfo.E(key, value);
+						OtherInfo.Add(key, value);
 					}
 				}
 			}
 			else if(element.Equals("input"))
 			{
 				OperationArgument argument = new OperationArgument();
-				for(int i = 0; i < definition.W.G(); i++)
+				for(int i = 0; i < definition.W.Count(); i++)
 				{
-					AttributeNode node = (AttributeNode)definition.W.V(i);
+					AttributeNode node = (AttributeNode)definition.W.Get(i);
 					string key = node.V().ToLower();
 					string value = node.C();
 					string space = node.B().ToLower();
 					if(space.Equals("other"))
 					{
-						argument.u.E(key, value);
+						argument.u.Add(key, value);
 					}
 					else if(key.StartsWith("desc"))
 					{
@@ -771,10 +771,10 @@ namespace Twitter.Connector
 					else if(key.StartsWith("value"))
 					{
 						argument.B = Helpers.ap(value, ",");
-						for(int j = 0; j < argument.B.G(); j++)
+						for(int j = 0; j < argument.B.Count(); j++)
 						{
-							string allowed = (string)argument.B.V(j);
-							argument.B.E(allowed.Trim(), j);
+							string allowed = (string)argument.B.Get(j);
+							argument.B.Set(allowed.Trim(), j);
 						}
 					}
 					else if(key.StartsWith("style"))
@@ -819,21 +819,21 @@ namespace Twitter.Connector
 						argument.U = value.ToLower().Equals("true") ? 1 : 0;
 					}
 				}
-				Inputs.X(argument);
+				Inputs.Add(argument);
 			}
 			else if(element.Equals("attr"))
 			{
 				OperationArgument argument = new OperationArgument();
 				bool nullableSet = false;
-				for(int i = 0; i < definition.W.G(); i++)
+				for(int i = 0; i < definition.W.Count(); i++)
 				{
-					AttributeNode node = (AttributeNode)definition.W.V(i);
+					AttributeNode node = (AttributeNode)definition.W.Get(i);
 					string key = node.V().ToLower();
 					string space = node.B().ToLower();
 					string value = node.C();
 					if(space.Equals("other"))
 					{
-						argument.u.E(key, value);
+						argument.u.Add(key, value);
 					}
 					else if(key.StartsWith("desc"))
 					{
@@ -862,10 +862,10 @@ namespace Twitter.Connector
 					else if(key.StartsWith("value"))
 					{
 						argument.B = Helpers.ap(value, ",");
-						for(int j = 0; j < argument.B.G(); j++)
+						for(int j = 0; j < argument.B.Count(); j++)
 						{
-							string allowed = (string)argument.B.V(j);
-							argument.B.E(allowed.Trim(), j);
+							string allowed = (string)argument.B.Get(j);
+							argument.B.Set(allowed.Trim(), j);
 						}
 					}
 					else if(key.StartsWith("key"))
@@ -893,15 +893,15 @@ namespace Twitter.Connector
 					{
 						argument.G = value;
 					}
-					else if(StringHelper2.V(key, "columnsize"))
+					else if(StringHelper2.EqualsIgnoreCase(key, "columnsize"))
 					{
 						argument.O = value;
 					}
-					else if(StringHelper2.V(key, "precision"))
+					else if(StringHelper2.EqualsIgnoreCase(key, "precision"))
 					{
 						argument.N = value;
 					}
-					else if(StringHelper2.V(key, "decimaldigits") || StringHelper2.V(key, "numericscale") || StringHelper2.V(key, "scale"))
+					else if(StringHelper2.EqualsIgnoreCase(key, "decimaldigits") || StringHelper2.EqualsIgnoreCase(key, "numericscale") || StringHelper2.EqualsIgnoreCase(key, "scale"))
 					{
 						argument.S = value;
 					}
@@ -926,14 +926,14 @@ namespace Twitter.Connector
 						argument.p = value;
 					}
 				}
-				Attributes.X(argument);
+				Attributes.Add(argument);
 			}
 			else if(element.Equals("ns"))
 			{
 				KeyValue ns = new KeyValue();
-				for(int i = 0; i < definition.W.G(); i++)
+				for(int i = 0; i < definition.W.Count(); i++)
 				{
-					AttributeNode node = (AttributeNode)definition.W.V(i);
+					AttributeNode node = (AttributeNode)definition.W.Get(i);
 					string key = node.V().ToLower();
 					string value = node.C();
 					if(key.StartsWith("pref"))
@@ -948,22 +948,22 @@ namespace Twitter.Connector
 				ns.M(ns.j, ns.f);
 				if(ns.j != null)
 				{
-					NamespacePrefixes.X(ns.j);
-					NamespaceUris.X(ns.f);
+					NamespacePrefixes.Add(ns.j);
+					NamespaceUris.Add(ns.f);
 				}
 			}
 			else if(element.Equals("output"))
 			{
 				OperationArgument argument = new OperationArgument();
-				for(int i = 0; i < definition.W.G(); i++)
+				for(int i = 0; i < definition.W.Count(); i++)
 				{
-					AttributeNode node = (AttributeNode)definition.W.V(i);
+					AttributeNode node = (AttributeNode)definition.W.Get(i);
 					string key = node.V().ToLower();
 					string space = node.B().ToLower();
 					string value = node.C();
 					if(space.Equals("other"))
 					{
-						argument.u.E(key, value);
+						argument.u.Add(key, value);
 					}
 					else if(key.StartsWith("desc"))
 					{
@@ -981,11 +981,11 @@ namespace Twitter.Connector
 					{
 						argument.H = value;
 					}
-					else if(StringHelper2.V(key, "columnsize"))
+					else if(StringHelper2.EqualsIgnoreCase(key, "columnsize"))
 					{
 						argument.O = value;
 					}
-					else if(StringHelper2.V(key, "precision"))
+					else if(StringHelper2.EqualsIgnoreCase(key, "precision"))
 					{
 						argument.N = value;
 					}
@@ -998,7 +998,7 @@ namespace Twitter.Connector
 						argument.K = value;
 					}
 				}
-				Outputs.X(argument);
+				Outputs.Add(argument);
 			}
 		}
 
@@ -1041,16 +1041,16 @@ namespace Twitter.Connector
 		private string FormatArgument(OperationArgument argument)
 		{
 			string text = " " + FormatLabel(argument.f) + argument.L + "\n";
-			if(argument.B != null && argument.B.G() > 0)
+			if(argument.B != null && argument.B.Count() > 0)
 			{
 				text = text + " " + FormatLabel("") + " Allowed Values : ";
-				for(int i = 0; i < argument.B.G(); i++)
+				for(int i = 0; i < argument.B.Count(); i++)
 				{
 					if(i != 0)
 					{
 						text += ", ";
 					}
-					text += (string)argument.B.V(i);
+					text += (string)argument.B.Get(i);
 				}
 				text += "\n";
 			}
@@ -1107,9 +1107,9 @@ namespace Twitter.Connector
 			}
 			Item info = new Item("info_item");
 			ItemList keyNames = new ItemList();
-			for(int i = 0; i < Attributes.G(); i++)
+			for(int i = 0; i < Attributes.Count(); i++)
 			{
-				OperationArgument argument = (OperationArgument)Attributes.V(i);
+				OperationArgument argument = (OperationArgument)Attributes.Get(i);
 				KnownAttribute attribute = Helpers.hV(argument.f.Replace(" ", ""));
 				if(attribute == null)
 				{
@@ -1149,23 +1149,23 @@ namespace Twitter.Connector
 					}
 					if(value != null)
 					{
-						if(argument.B != null && argument.B.G() > 0)
+						if(argument.B != null && argument.B.Count() > 0)
 						{
 							string allowed = "";
 							int index = 0;
-							for(; index < argument.B.G(); index++)
+							for(; index < argument.B.Count(); index++)
 							{
 								if(index != 0)
 								{
 									allowed += ", ";
 								}
-								allowed += (string)argument.B.V(index);
-								if(value.Equals((string)argument.B.V(index)))
+								allowed += (string)argument.B.Get(index);
+								if(value.Equals((string)argument.B.Get(index)))
 								{
 									break;
 								}
 							}
-							if(index == argument.B.G())
+							if(index == argument.B.Count())
 							{
 								throw new ConnectorException(serviceName, "The data table " + GetOperationName() + " expects one of the following as a value for the attribute '" + argument.f + "'. The eligible values are: " + allowed);
 							}
@@ -1185,26 +1185,26 @@ namespace Twitter.Connector
 					ItemList list = input.yQ(attribute.w, true);
 					if(list != null)
 					{
-						for(int j = 0; j < list.G(); j++)
+						for(int j = 0; j < list.Count(); j++)
 						{
-							string value = (string)list.h(j);
-							if(argument.B != null && argument.B.G() > 0)
+							string value = (string)list.Get(j);
+							if(argument.B != null && argument.B.Count() > 0)
 							{
 								string allowed = "";
 								int index = 0;
-								for(; index < argument.B.G(); index++)
+								for(; index < argument.B.Count(); index++)
 								{
 									if(index != 0)
 									{
 										allowed += ", ";
 									}
-									allowed += (string)argument.B.V(index);
-									if(value.Equals((string)argument.B.V(index)))
+									allowed += (string)argument.B.Get(index);
+									if(value.Equals((string)argument.B.Get(index)))
 									{
 										break;
 									}
 								}
-								if(index == argument.B.G())
+								if(index == argument.B.Count())
 								{
 									throw new ConnectorException(serviceName, "The operation " + GetOperationName() + " expects one of the following as a value for the attribute '" + argument.f + "'. The eligible values are: " + allowed);
 								}
@@ -1225,9 +1225,9 @@ namespace Twitter.Connector
 					throw new ConnectorException(serviceName, "Info could not be processed. An invalid attribute name '" + argument.f + "' was used.");
 				}
 			}
-			if(keyNames.G() == 1 && info.h((string)keyNames.V(0)) == null && pathInfo.yO("_defaultVALUE", false) != null)
+			if(keyNames.Count() == 1 && info.h((string)keyNames.Get(0)) == null && pathInfo.yO("_defaultVALUE", false) != null)
 			{
-				meta.eI("odatapath:" + keyNames.V(0), pathInfo.yO("_defaultVALUE", false));
+				meta.eI("odatapath:" + keyNames.Get(0), pathInfo.yO("_defaultVALUE", false));
 			}
 			ProcessInputs(context, info, input, null);
 			if(context.IsScope(8))
@@ -1275,9 +1275,9 @@ namespace Twitter.Connector
 
 		private void ProcessInputs(ExecutionContext context, Item target, Item input, string resolverSource)
 		{
-			for(int i = 0; i < Inputs.G(); i++)
+			for(int i = 0; i < Inputs.Count(); i++)
 			{
-				OperationArgument argument = (OperationArgument)Inputs.V(i);
+				OperationArgument argument = (OperationArgument)Inputs.Get(i);
 				string attributeName = argument.f.Replace(" ", "");
 				KnownAttribute attribute = Helpers.hV(attributeName);
 				if(attribute == null)
@@ -1293,23 +1293,23 @@ namespace Twitter.Connector
 					{
 						found = true;
 						value = input.h(attribute.w);
-						if(argument.B != null && argument.B.G() > 0)
+						if(argument.B != null && argument.B.Count() > 0)
 						{
 							string allowed = "";
 							int index = 0;
-							for(; index < argument.B.G(); index++)
+							for(; index < argument.B.Count(); index++)
 							{
 								if(index != 0)
 								{
 									allowed += ", ";
 								}
-								allowed += (string)argument.B.V(index);
-								if(value.Equals((string)argument.B.V(index)))
+								allowed += (string)argument.B.Get(index);
+								if(value.Equals((string)argument.B.Get(index)))
 								{
 									break;
 								}
 							}
-							if(index == argument.B.G())
+							if(index == argument.B.Count())
 							{
 								throw ExceptionFactory.Y(serviceName, "The operation {0} expects one of the following as a value for the attribute {1}'. The eligible values are: {2}.", new object[] { GetOperationName(), argument.f, allowed });
 							}
@@ -1357,32 +1357,32 @@ namespace Twitter.Connector
 				else if(attribute.bls)
 				{
 					ItemList list = input.yQ(attribute.w, true);
-					if(argument.j && (list == null || list.G() == 0))
+					if(argument.j && (list == null || list.Count() == 0))
 					{
 						throw ExceptionFactory.Y(serviceName, "The attribute {0} is required by {1}.", new object[] { argument.f, GetOperationName() });
 					}
 					if(list != null)
 					{
-						for(int j = 0; j < list.G(); j++)
+						for(int j = 0; j < list.Count(); j++)
 						{
-							string value = (string)list.h(j);
-							if(argument.B != null && argument.B.G() > 0)
+							string value = (string)list.Get(j);
+							if(argument.B != null && argument.B.Count() > 0)
 							{
 								string allowed = "";
 								int index = 0;
-								for(; index < argument.B.G(); index++)
+								for(; index < argument.B.Count(); index++)
 								{
 									if(index != 0)
 									{
 										allowed += ", ";
 									}
-									allowed += (string)argument.B.V(index);
-									if(value.Equals((string)argument.B.V(index)))
+									allowed += (string)argument.B.Get(index);
+									if(value.Equals((string)argument.B.Get(index)))
 									{
 										break;
 									}
 								}
-								if(index == argument.B.G())
+								if(index == argument.B.Count())
 								{
 									throw ExceptionFactory.Y(serviceName, "The operation {0} expects one of the following as a value for the attribute {1}. The eligible values are: {2}.", new object[] { GetOperationName(), argument.f, allowed });
 								}
@@ -1401,32 +1401,32 @@ namespace Twitter.Connector
 				else
 				{
 					ItemList matches = input.yZ(argument.f, true);
-					if(argument.j && matches.G() == 0)
+					if(argument.j && matches.Count() == 0)
 					{
 						throw ExceptionFactory.Y(serviceName, "At least one attribute matching {0} is required to call the operation {1}.", new object[] { argument.f, GetOperationName() });
 					}
-					for(int j = 0; j < matches.G(); j++)
+					for(int j = 0; j < matches.Count(); j++)
 					{
-						string name = (string)matches.V(j);
+						string name = (string)matches.Get(j);
 						ItemList list = input.yQ(name, true);
 						if(list != null)
 						{
-							for(int k = 0; k < list.G(); k++)
+							for(int k = 0; k < list.Count(); k++)
 							{
-								string value = (string)list.h(k);
-								if(argument.B != null && argument.B.G() > 0)
+								string value = (string)list.Get(k);
+								if(argument.B != null && argument.B.Count() > 0)
 								{
 									string allowed = "";
 									int index = 0;
-									for(; index < argument.B.G(); index++)
+									for(; index < argument.B.Count(); index++)
 									{
-										allowed = allowed + (string)argument.B.V(index) + "\n";
-										if(value.Equals((string)argument.B.V(index)))
+										allowed = allowed + (string)argument.B.Get(index) + "\n";
+										if(value.Equals((string)argument.B.Get(index)))
 										{
 											break;
 										}
 									}
-									if(index == argument.B.G())
+									if(index == argument.B.Count())
 									{
 										throw ExceptionFactory.Y(serviceName, "The operation {0} expects one of the following as a value for the attribute {1}. The eligible values are: {2}.", new object[] { GetOperationName(), argument.f, allowed });
 									}
@@ -1482,10 +1482,10 @@ namespace Twitter.Connector
 			{
 				meta.eb("rss:treatas", TreatAs);
 			}
-			for(int i = NamespacePrefixes.G() - 1; i >= 0 && i < NamespacePrefixes.G(); i--)
+			for(int i = NamespacePrefixes.Count() - 1; i >= 0 && i < NamespacePrefixes.Count(); i--)
 			{
-				string prefix = (string)NamespacePrefixes.V(i);
-				string uri = (string)NamespaceUris.V(i);
+				string prefix = (string)NamespacePrefixes.Get(i);
+				string uri = (string)NamespaceUris.Get(i);
 				output.et(prefix, uri);
 				if(i == 0)
 				{
@@ -1502,14 +1502,14 @@ namespace Twitter.Connector
 			target.eI("info:operation@title", Title);
 			target.eI("info:operation@description", Description);
 			target.eI("info:operation@methods", Methods);
-			if(Attributes.G() == 0)
+			if(Attributes.Count() == 0)
 			{
 				ItemList prefixes = new ItemList();
 				ItemList uris = new ItemList();
-				for(int i = 0; i < NamespacePrefixes.G(); i++)
+				for(int i = 0; i < NamespacePrefixes.Count(); i++)
 				{
-					string prefix = (string)NamespacePrefixes.V(i);
-					string uri = (string)NamespaceUris.V(i);
+					string prefix = (string)NamespacePrefixes.Get(i);
+					string uri = (string)NamespaceUris.Get(i);
 					prefixes.Add(prefix);
 					uris.Add(uri);
 				}
@@ -1527,9 +1527,9 @@ namespace Twitter.Connector
 				ItemList keys = new ItemList();
 				ItemList required = new ItemList();
 				ItemList nullDefaults = new ItemList();
-				for(int i = 0; i < Inputs.G(); i++)
+				for(int i = 0; i < Inputs.Count(); i++)
 				{
-					OperationArgument argument = (OperationArgument)Inputs.V(i);
+					OperationArgument argument = (OperationArgument)Inputs.Get(i);
 					names.Add(argument.f);
 					descriptions.Add(argument.L);
 					if(argument.J == null)
@@ -1568,9 +1568,9 @@ namespace Twitter.Connector
 				ItemList outputDescriptions = new ItemList();
 				ItemList outputOthers = new ItemList();
 				ItemList outputAliases = new ItemList();
-				for(int i = 0; i < Outputs.G(); i++)
+				for(int i = 0; i < Outputs.Count(); i++)
 				{
-					OperationArgument argument = (OperationArgument)Outputs.V(i);
+					OperationArgument argument = (OperationArgument)Outputs.Get(i);
 					outputNames.Add(argument.f);
 					outputDescriptions.Add(argument.L);
 					outputTypes.Add(argument.A);
@@ -1593,9 +1593,9 @@ namespace Twitter.Connector
 				ItemList aliases = new ItemList();
 				ItemList keys = new ItemList();
 				ItemList readOnly = new ItemList();
-				for(int i = 0; i < Attributes.G(); i++)
+				for(int i = 0; i < Attributes.Count(); i++)
 				{
-					OperationArgument argument = (OperationArgument)Attributes.V(i);
+					OperationArgument argument = (OperationArgument)Attributes.Get(i);
 					names.Add(argument.f);
 					descriptions.Add(argument.L);
 					styles.Add(argument.V);
@@ -1623,17 +1623,17 @@ namespace Twitter.Connector
 			xml = xml + "title=\"" + Title + "\"";
 			xml = xml + " methods=\"" + Methods + "\"";
 			xml = xml + " description=\"" + GetDescription() + "\">\n";
-			if(Attributes.G() == 0)
+			if(Attributes.Count() == 0)
 			{
-				for(int i = 0; i < NamespacePrefixes.G(); i++)
+				for(int i = 0; i < NamespacePrefixes.Count(); i++)
 				{
-					string prefix = (string)NamespacePrefixes.V(i);
-					string uri = (string)NamespaceUris.V(i);
+					string prefix = (string)NamespacePrefixes.Get(i);
+					string uri = (string)NamespaceUris.Get(i);
 					xml = xml + "<ns prefix=\"" + prefix + "\" name=\"" + uri + "\"/>\n";
 				}
-				for(int i = 0; i < Inputs.G(); i++)
+				for(int i = 0; i < Inputs.Count(); i++)
 				{
-					OperationArgument argument = (OperationArgument)Inputs.V(i);
+					OperationArgument argument = (OperationArgument)Inputs.Get(i);
 					xml = xml + "<input name=\"" + argument.f + "\" ";
 					xml = xml + "description=\"" + Helpers.o(argument.L) + "\" ";
 					if(!Helpers.X(argument.J))
@@ -1668,25 +1668,25 @@ namespace Twitter.Connector
 					{
 						xml += "key=\"true\" ";
 					}
-					if(argument.B != null && argument.B.G() > 0)
+					if(argument.B != null && argument.B.Count() > 0)
 					{
 						xml += "values=\"";
-						for(int j = 0; j < argument.B.G(); j++)
+						for(int j = 0; j < argument.B.Count(); j++)
 						{
 							if(j != 0)
 							{
 								xml += ",";
 							}
-							xml += (string)argument.B.V(j);
+							xml += (string)argument.B.Get(j);
 						}
 						xml += "\" ";
 					}
 					xml = xml + "required=\"" + argument.j + "\" ";
 					xml += "/>\n";
 				}
-				for(int i = 0; i < Outputs.G(); i++)
+				for(int i = 0; i < Outputs.Count(); i++)
 				{
-					OperationArgument argument = (OperationArgument)Outputs.V(i);
+					OperationArgument argument = (OperationArgument)Outputs.Get(i);
 					xml = xml + "<output name=\"" + argument.f + "\" ";
 					if(!Helpers.X(argument.A))
 					{
@@ -1705,9 +1705,9 @@ namespace Twitter.Connector
 			}
 			else
 			{
-				for(int i = 0; i < Attributes.G(); i++)
+				for(int i = 0; i < Attributes.Count(); i++)
 				{
-					OperationArgument argument = (OperationArgument)Attributes.V(i);
+					OperationArgument argument = (OperationArgument)Attributes.Get(i);
 					xml = xml + "<attr name=\"" + Helpers.o(argument.f) + "\" ";
 					xml = xml + "description=\"" + Helpers.o(argument.L) + "\" ";
 					if(!Helpers.X(argument.V))
@@ -1738,16 +1738,16 @@ namespace Twitter.Connector
 					{
 						xml += "key=\"true\" ";
 					}
-					if(argument.B != null && argument.B.G() > 0)
+					if(argument.B != null && argument.B.Count() > 0)
 					{
 						xml += "values=\"";
-						for(int j = 0; j < argument.B.G(); j++)
+						for(int j = 0; j < argument.B.Count(); j++)
 						{
 							if(j != 0)
 							{
 								xml += ",";
 							}
-							xml += Helpers.o((string)argument.B.V(j));
+							xml += Helpers.o((string)argument.B.Get(j));
 						}
 						xml += "\" ";
 					}
@@ -1774,28 +1774,28 @@ namespace Twitter.Connector
 			}
 			json += "],";
 			json += "\"attrs\": [";
-			for(int i = 0; i < Attributes.G(); i++)
+			for(int i = 0; i < Attributes.Count(); i++)
 			{
 				if(i > 0)
 				{
 					json += ",";
 				}
-				OperationArgument argument = (OperationArgument)Attributes.V(i);
+				OperationArgument argument = (OperationArgument)Attributes.Get(i);
 				json = json + "{\"name\":\"" + JsonEscaper.X(argument.f) + "\"";
 				json = json + ",\"description\":\"" + JsonEscaper.X(argument.L) + "\"";
 				json = json + ",\"alias\":\"" + JsonEscaper.X(argument.K) + "\"";
 				json = json + ",\"key\":" + (argument.ble ? "true" : "false");
 				json = json + ",\"type\":\"" + JsonEscaper.X(argument.A) + "\"";
-				if(argument.B != null && argument.B.G() > 0)
+				if(argument.B != null && argument.B.Count() > 0)
 				{
 					json += ",\"values\": [";
-					for(int j = 0; j < argument.B.G(); j++)
+					for(int j = 0; j < argument.B.Count(); j++)
 					{
 						if(j != 0)
 						{
 							json += ",";
 						}
-						json = json + "\"" + JsonEscaper.X((string)argument.B.V(j)) + "\"";
+						json = json + "\"" + JsonEscaper.X((string)argument.B.Get(j)) + "\"";
 					}
 					json += "]";
 				}
@@ -1803,13 +1803,13 @@ namespace Twitter.Connector
 			}
 			json += "],";
 			json += "\"inputs\": [";
-			for(int i = 0; i < Inputs.G(); i++)
+			for(int i = 0; i < Inputs.Count(); i++)
 			{
 				if(i > 0)
 				{
 					json += ",";
 				}
-				OperationArgument argument = (OperationArgument)Inputs.V(i);
+				OperationArgument argument = (OperationArgument)Inputs.Get(i);
 				json = json + "{\"name\":\"" + JsonEscaper.X(argument.f) + "\"";
 				json = json + ",\"description\":\"" + JsonEscaper.X(argument.L) + "\"";
 				json = json + ",\"default\":\"" + JsonEscaper.X(argument.J) + "\"";
@@ -1818,16 +1818,16 @@ namespace Twitter.Connector
 				json = json + ",\"key\":" + (argument.ble ? "true" : "false");
 				json = json + ",\"required\":\"" + (argument.j ? "true" : "false") + "\"";
 				json = json + ",\"type\":\"" + JsonEscaper.X(argument.A) + "\"";
-				if(argument.B != null && argument.B.G() > 0)
+				if(argument.B != null && argument.B.Count() > 0)
 				{
 					json += ",\"values\": [";
-					for(int j = 0; j < argument.B.G(); j++)
+					for(int j = 0; j < argument.B.Count(); j++)
 					{
 						if(j != 0)
 						{
 							json += ",";
 						}
-						json = json + "\"" + JsonEscaper.X((string)argument.B.V(j)) + "\"";
+						json = json + "\"" + JsonEscaper.X((string)argument.B.Get(j)) + "\"";
 					}
 					json += "]";
 				}
@@ -1835,13 +1835,13 @@ namespace Twitter.Connector
 			}
 			json += "],";
 			json += "\"outputs\": [";
-			for(int i = 0; i < Outputs.G(); i++)
+			for(int i = 0; i < Outputs.Count(); i++)
 			{
 				if(i > 0)
 				{
 					json += ",";
 				}
-				OperationArgument argument = (OperationArgument)Outputs.V(i);
+				OperationArgument argument = (OperationArgument)Outputs.Get(i);
 				json = json + "{\"name\":\"" + JsonEscaper.X(argument.f) + "\"";
 				json = json + ",\"description\":\"" + JsonEscaper.X(argument.L) + "\"";
 				json = json + ",\"alias\":\"" + JsonEscaper.X(argument.K) + "\"";
@@ -1909,15 +1909,15 @@ namespace Twitter.Connector
 				xml = xml + "validate=\"" + ((Validate == 1) ? "true" : "false") + "\" ";
 			}
 			xml += ">\n";
-			for(int i = 0; i < NamespacePrefixes.G(); i++)
+			for(int i = 0; i < NamespacePrefixes.Count(); i++)
 			{
-				string prefix = (string)NamespacePrefixes.V(i);
-				string uri = (string)NamespaceUris.V(i);
+				string prefix = (string)NamespacePrefixes.Get(i);
+				string uri = (string)NamespaceUris.Get(i);
 				xml = xml + "<ns pref=\"" + prefix + "\" name=\"" + uri + "\"/>\n";
 			}
-			for(int i = 0; i < Inputs.G(); i++)
+			for(int i = 0; i < Inputs.Count(); i++)
 			{
-				OperationArgument argument = (OperationArgument)Inputs.V(i);
+				OperationArgument argument = (OperationArgument)Inputs.Get(i);
 				xml = xml + "<input name=\"" + argument.f + "\" ";
 				xml = xml + "description=\"" + Helpers.o(argument.L) + "\" ";
 				if(argument.J != null)
@@ -1960,25 +1960,25 @@ namespace Twitter.Connector
 				{
 					xml = xml + "validate=\"" + ((argument.U == 1) ? "true" : "false") + "\" ";
 				}
-				if(argument.B != null && argument.B.G() > 0)
+				if(argument.B != null && argument.B.Count() > 0)
 				{
 					xml += "values=\"";
-					for(int j = 0; j < argument.B.G(); j++)
+					for(int j = 0; j < argument.B.Count(); j++)
 					{
 						if(j != 0)
 						{
 							xml += ",";
 						}
-						xml += (string)argument.B.V(j);
+						xml += (string)argument.B.Get(j);
 					}
 					xml += "\" ";
 				}
 				xml = xml + "required=\"" + (argument.j ? "True" : "False") + "\" ";
 				xml += "/>\n";
 			}
-			for(int i = 0; i < Attributes.G(); i++)
+			for(int i = 0; i < Attributes.Count(); i++)
 			{
-				OperationArgument argument = (OperationArgument)Attributes.V(i);
+				OperationArgument argument = (OperationArgument)Attributes.Get(i);
 				xml = xml + "<attr name=\"" + Helpers.o(argument.f) + "\" ";
 				xml = xml + "description=\"" + Helpers.o(argument.L) + "\" ";
 				if(!Helpers.X(argument.V))
@@ -2029,25 +2029,25 @@ namespace Twitter.Connector
 				{
 					xml += "readonly=\"true\" ";
 				}
-				if(argument.B != null && argument.B.G() > 0)
+				if(argument.B != null && argument.B.Count() > 0)
 				{
 					xml += "values=\"";
-					for(int j = 0; j < argument.B.G(); j++)
+					for(int j = 0; j < argument.B.Count(); j++)
 					{
 						if(j != 0)
 						{
 							xml += ",";
 						}
-						xml += Helpers.o((string)argument.B.V(j));
+						xml += Helpers.o((string)argument.B.Get(j));
 					}
 					xml += "\" ";
 				}
 				xml = xml + "required=\"" + (argument.j ? "True" : "False") + "\" ";
 				xml += "/>\n";
 			}
-			for(int i = 0; i < Outputs.G(); i++)
+			for(int i = 0; i < Outputs.Count(); i++)
 			{
-				OperationArgument argument = (OperationArgument)Outputs.V(i);
+				OperationArgument argument = (OperationArgument)Outputs.Get(i);
 				xml = xml + "<output name=\"" + argument.f + "\" ";
 				if(!Helpers.X(argument.A))
 				{
@@ -2086,7 +2086,7 @@ namespace Twitter.Connector
 				return null;
 			}
 			IndexTable<string, string> result = new IndexTable<string, string>();
-			string[] parts = StringHelper2.E(options, ";");
+			string[] parts = StringHelper2.Split(options, ";");
 			foreach(string part in parts)
 			{
 				if(Helpers.X(part))
@@ -2097,12 +2097,12 @@ namespace Twitter.Connector
 				int equals = part.IndexOf('=');
 				if(equals > -1)
 				{
-					string key = StringHelper2.N(part, 0, equals).Trim();
+					string key = StringHelper2.Substring(part, 0, equals).Trim();
 					if(equals + 1 < part.Length)
 					{
-						value = StringHelper2.S(part, equals + 1).Trim();
+						value = StringHelper2.Substring(part, equals + 1).Trim();
 					}
-					result.V(key.ToLower(), value);
+					result.Add(key.ToLower(), value);
 				}
 			}
 			return result;
@@ -2114,7 +2114,7 @@ namespace Twitter.Connector
 			{
 				return null;
 			}
-			return compileOptions.M(name.ToLower());
+			return compileOptions.Get(name.ToLower());
 		}
 
 		public string GetCompileOptionOrDefault(string name, string defaultValue)

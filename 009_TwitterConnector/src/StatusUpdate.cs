@@ -14,7 +14,7 @@ namespace Twitter.Connector {
         this.UpdateStatus(this.Connection.Wu());
       }
       catch (Exception ex) {
-                throw new ApiException(StringHelper.KL(ex));
+                throw new ApiException(StringHelper.GetMessage(ex));
       }
     }
 
@@ -25,13 +25,13 @@ namespace Twitter.Connector {
                 //Get Authorization
                 this.ConfigureAuthentication();
                 ItemBag headers = new ItemBag();
-                headers.E("status", this.Connection.WQ("text"));
+                headers.Add("status", this.Connection.WQ("text"));
                 string trimuser = this.Connection.WQ("trim_user");
                 // Equals is called on the value directly, so this relies on WQ returning non-null
                 // for an unset input.
                 if (trimuser.Equals("true"))
                 {
-                        headers.E("trim_user", trimuser);
+                        headers.Add("trim_user", trimuser);
                 }
 
                 string includeentities = this.Connection.WQ("in_reply_to_status_id");
@@ -39,32 +39,32 @@ namespace Twitter.Connector {
                 // request.
                 if (!(includeentities == null || includeentities.Equals("")))
                 {
-                        headers.E("in_reply_to_status_id", includeentities);
+                        headers.Add("in_reply_to_status_id", includeentities);
                 }
 
                 string latitiude = this.Connection.WQ("lat");
                 if (!(latitiude == null || latitiude.Equals("")))
                 {
-                        headers.E("lat", latitiude);
+                        headers.Add("lat", latitiude);
                 }
 
                 string longitude = this.Connection.WQ("long");
                 if (!(longitude == null || longitude.Equals("")))
                 {
-                        headers.E("long", longitude);
+                        headers.Add("long", longitude);
                 }
 
                 string placeid = this.Connection.WQ("place_id");
                 if (!(placeid == null || placeid.Equals("")))
                 {
-                        headers.E("place_id", placeid);
+                        headers.Add("place_id", placeid);
                 }
 
                 string displaycoordinates = this.Connection.WQ("display_coordinates");
                 // Only the literal "true" is sent; "false" is never sent explicitly.
                 if (displaycoordinates.Equals("true"))
                 {
-                        headers.E("display_coordinates", displaycoordinates);
+                        headers.Add("display_coordinates", displaycoordinates);
                 }
 
                 // Collected ids are joined with commas, e.g. "11,22,33", and sent as one media_ids
@@ -80,7 +80,7 @@ namespace Twitter.Connector {
                         for (int i = 1; i <= dataArray[0].LF("MediaId"); i++)
                         {
                                 //If we are on our second or greater iteration add a comma for the delimiter
-                                if (!StringHelper.Ry(media_ids))
+                                if (!StringHelper.IsNullOrEmpty(media_ids))
                                 {
                                         // A comma goes in only once media_ids already holds text,
                                         // so there is never a leading comma.
@@ -107,7 +107,7 @@ namespace Twitter.Connector {
                                         {
                                                 string mediaStr = this.Connection.yW("MediaId", i);
                                                 //If we are on our second or greater iteration add a comma for the delimiter
-                                                if (!StringHelper.Ry(media_ids))
+                                                if (!StringHelper.IsNullOrEmpty(media_ids))
                                                 {
                                                         media_ids += ",";
                                                 }
@@ -124,7 +124,7 @@ namespace Twitter.Connector {
                 // media_ids is omitted when no media was supplied.
                 if (!(media_ids == null || media_ids.Equals("")))
                 {
-                        headers.E("media_ids", media_ids);
+                        headers.Add("media_ids", media_ids);
                 }
 
                 RequestInfo jsonFactory = new RequestInfo(evdefen);
@@ -140,20 +140,20 @@ namespace Twitter.Connector {
     public String DescribeSchema() {
       //Create a new TextBuilder to build the metaData
       TextBuilder returnString = new TextBuilder();
-      returnString.Ft("<mirorel:info desc='Updates an authors status. Authentication required.'>");
-      returnString.Ft(TwitterConnectorBase.AuthInputs);
+      returnString.Append("<mirorel:info desc='Updates an authors status. Authentication required.'>");
+      returnString.Append(TwitterConnectorBase.AuthInputs);
       //PARAMETERS FOR update status
-      returnString.Ft("<input name='text' desc='The text of the new status. (Up to 140 characters.)' required='true'/>");
-      returnString.Ft("<input name='trim_user' desc='When set to true, each tweet returned in a timeline will include a user object including only the status authors numerical ID.' values='true,false' default='false' />");
-      returnString.Ft("<input name='in_reply_to_status_id' desc='The ID of an existing status that the update is in reply to. ' />");
-      returnString.Ft("<input name='lat' desc='The latitude of the location this tweet refers to. This parameter will be ignored unless it is inside the range -90.0 to +90.0 (North is positive) inclusive. It will also be ignored if there is not a corresponding long parameter.' />");
-      returnString.Ft("<input name='long' desc='The longitude of the location this tweet refers to. The valid ranges for longitude are -180.0 to +180.0 (East is positive) inclusive. This parameter will be ignored if outside that range, if it is not a number, if geo_enabled is disabled, or if there not a corresponding lat parameter.' />");
-      returnString.Ft("<input name='place_id' desc='A place in the world. These IDs can be retrieved from geo/reverse_geocode. ' />");
-      returnString.Ft("<input name='display_coordinates' desc='Whether or not to put a pin on the exact coordinates a tweet has been sent from. ' values='true,false' default='false' />");
+      returnString.Append("<input name='text' desc='The text of the new status. (Up to 140 characters.)' required='true'/>");
+      returnString.Append("<input name='trim_user' desc='When set to true, each tweet returned in a timeline will include a user object including only the status authors numerical ID.' values='true,false' default='false' />");
+      returnString.Append("<input name='in_reply_to_status_id' desc='The ID of an existing status that the update is in reply to. ' />");
+      returnString.Append("<input name='lat' desc='The latitude of the location this tweet refers to. This parameter will be ignored unless it is inside the range -90.0 to +90.0 (North is positive) inclusive. It will also be ignored if there is not a corresponding long parameter.' />");
+      returnString.Append("<input name='long' desc='The longitude of the location this tweet refers to. The valid ranges for longitude are -180.0 to +180.0 (East is positive) inclusive. This parameter will be ignored if outside that range, if it is not a number, if geo_enabled is disabled, or if there not a corresponding lat parameter.' />");
+      returnString.Append("<input name='place_id' desc='A place in the world. These IDs can be retrieved from geo/reverse_geocode. ' />");
+      returnString.Append("<input name='display_coordinates' desc='Whether or not to put a pin on the exact coordinates a tweet has been sent from. ' values='true,false' default='false' />");
 
-      returnString.Ft(TwitterConnectorBase.CommonInputs);
-      returnString.Ft(TwitterConnectorBase.StatusSchema( ""));
-      returnString.Ft("</mirorel:info>");
+      returnString.Append(TwitterConnectorBase.CommonInputs);
+      returnString.Append(TwitterConnectorBase.StatusSchema( ""));
+      returnString.Append("</mirorel:info>");
       string xmlMetaData = returnString.ToString();
       return xmlMetaData;
     }

@@ -33,7 +33,7 @@ namespace Twitter.Connector {
         this.GetTrends(this.Connection.Wu());
       }
       catch (Exception ex) {
-                throw new ApiException(StringHelper.KL(ex));
+                throw new ApiException(StringHelper.GetMessage(ex));
       }
     }
 
@@ -47,14 +47,14 @@ namespace Twitter.Connector {
                 RequestBuilder currentParser = new RequestBuilder(jsonFactory);
 
                 // A caller woeid skips the closest-location lookup and saves a request.
-                if (StringHelper.Ry(this.Connection.WQ("woeid"))) {//short circut if woeid exists
-                  if (!StringHelper.Ry(this.Connection.WQ("latitude"))) {
-                    headers.E("lat", this.Connection.WQ("latitude"));
+                if (StringHelper.IsNullOrEmpty(this.Connection.WQ("woeid"))) {//short circut if woeid exists
+                  if (!StringHelper.IsNullOrEmpty(this.Connection.WQ("latitude"))) {
+                    headers.Add("lat", this.Connection.WQ("latitude"));
                       // Kept so each trend row can echo the location that was searched.
                       this.latitude = this.Connection.WQ("latitude");
                   }
-                  if (!StringHelper.Ry(this.Connection.WQ("longitude"))) {
-                    headers.E("long", this.Connection.WQ("longitude"));
+                  if (!StringHelper.IsNullOrEmpty(this.Connection.WQ("longitude"))) {
+                    headers.Add("long", this.Connection.WQ("longitude"));
                       this.longitude = this.Connection.WQ("longitude");
                   }
                   // Must be set before the lookup query so its rows fill the woeid fields and are
@@ -75,11 +75,11 @@ namespace Twitter.Connector {
                 url = "https://api.twitter.com/1.1/trends/place.json";
                 // A fresh bag so the lat/long from the lookup are not sent to the trends call.
                 headers = new ItemBag();
-                headers.E("id", this.woeid);
+                headers.Add("id", this.woeid);
                 which = WHICH_TREND; //Swap to returning trend values
                 ItemBag namespaces = new ItemBag();
                 // Maps the response's as_of value to the date column read when building ids.
-                namespaces.E("/json/as_of", "date");
+                namespaces.Add("/json/as_of", "date");
                 //Call webClient asking for trend values with the woeid
                 string trendsResponse = this.ExecuteRequest(currentParser, jsonFactory, evdefen, "GET", url, headers, null);
                 //Get the trend data: run intervaul stuff.
@@ -93,27 +93,27 @@ namespace Twitter.Connector {
     public String DescribeSchema() {
       //Create a new TextBuilder to build the metaData
       TextBuilder returnString = new TextBuilder();
-      returnString.Ft("<mirorel:info desc='Shows the trending topics.'>");
-      returnString.Ft(TwitterConnectorBase.AuthInputs);
+      returnString.Append("<mirorel:info desc='Shows the trending topics.'>");
+      returnString.Append(TwitterConnectorBase.AuthInputs);
       //PARAMETERS FOR trends
-      returnString.Ft("<input name='latitude' desc='The latitude to look for trends in.' default='40.7142' />");
-      returnString.Ft("<input name='longitude' desc='The longitude to look for trends in.' default='-74.0064' />");
-      returnString.Ft("<input name='woeid' desc='A Where On Earth id for the location. Input this to keep from making an extra request to get the woeid from Twitter each time.' />");
-      returnString.Ft(TwitterConnectorBase.CommonInputs);
-      returnString.Ft("<output name=id              desc='A unique id of the topic in the format Date | #.'/>");
-      returnString.Ft("<output name=woeid           desc='A Where On Earth id for the location. Input this to keep from making an extra request to get the woeid from Twitter each time.'/>");
-      returnString.Ft("<output name=date            desc='Date the topic is trending.'/>");
-      returnString.Ft("<output name=country         desc='The country the topic is trending in.'/>");
-      returnString.Ft("<output name=countryCode     desc='The contry code the topic is trending in.'/>");
-      returnString.Ft("<output name=topic           desc='The trending topic.'/>");
-      returnString.Ft("<output name=search_terms    desc='The search terms you would need to search for this trending topic.'/>");
-      returnString.Ft("<output name=events          desc='Any events associated with the topic.'/>");
-      returnString.Ft("<output name=url             desc='A url to the Twitter seach for this topic.'/>");
-      returnString.Ft("<output name=latitude        desc='The latitude where trends are being searched for.'/>");
-      returnString.Ft("<output name=longitude       desc='The longitude where trends are being searched for.'/>");
-      returnString.Ft("<output name=promoted_content  desc='Any promoted content that is associated with the topic.'/>");
+      returnString.Append("<input name='latitude' desc='The latitude to look for trends in.' default='40.7142' />");
+      returnString.Append("<input name='longitude' desc='The longitude to look for trends in.' default='-74.0064' />");
+      returnString.Append("<input name='woeid' desc='A Where On Earth id for the location. Input this to keep from making an extra request to get the woeid from Twitter each time.' />");
+      returnString.Append(TwitterConnectorBase.CommonInputs);
+      returnString.Append("<output name=id              desc='A unique id of the topic in the format Date | #.'/>");
+      returnString.Append("<output name=woeid           desc='A Where On Earth id for the location. Input this to keep from making an extra request to get the woeid from Twitter each time.'/>");
+      returnString.Append("<output name=date            desc='Date the topic is trending.'/>");
+      returnString.Append("<output name=country         desc='The country the topic is trending in.'/>");
+      returnString.Append("<output name=countryCode     desc='The contry code the topic is trending in.'/>");
+      returnString.Append("<output name=topic           desc='The trending topic.'/>");
+      returnString.Append("<output name=search_terms    desc='The search terms you would need to search for this trending topic.'/>");
+      returnString.Append("<output name=events          desc='Any events associated with the topic.'/>");
+      returnString.Append("<output name=url             desc='A url to the Twitter seach for this topic.'/>");
+      returnString.Append("<output name=latitude        desc='The latitude where trends are being searched for.'/>");
+      returnString.Append("<output name=longitude       desc='The longitude where trends are being searched for.'/>");
+      returnString.Append("<output name=promoted_content  desc='Any promoted content that is associated with the topic.'/>");
 
-      returnString.Ft("</mirorel:info>");
+      returnString.Append("</mirorel:info>");
       string xmlMetaData = returnString.ToString();
       return xmlMetaData;
     }
@@ -127,7 +127,7 @@ namespace Twitter.Connector {
         if (which == WHICH_WOEID)
         {
           // Only the first lookup row is used; later rows are ignored once woeid is set.
-          if (StringHelper.Ry(this.woeid)) {//If we have no woeid go close the closest column and get it from the closest table
+          if (StringHelper.IsNullOrEmpty(this.woeid)) {//If we have no woeid go close the closest column and get it from the closest table
             this.country = output.Wn().LL("country");
             this.countryCode = output.Wn().LL("countrycode");
             this.woeid = output.Wn().LL("woeid");

@@ -8,20 +8,20 @@ internal class TwitterAuthCommand : ICommand
 {
     public string Describe() {
         TextBuilder stringBuilder = new TextBuilder();
-        stringBuilder.Ft("<mirorel:info desc=\'Authenticate to Twitter service. Gets the XAuth Token and Secret key associated with the User and Password provided.\'>");
-        stringBuilder.Ft(TwitterConnectorBase.UserInputs);
-        stringBuilder.Ft(TwitterConnectorBase.PasswordInput);
-        stringBuilder.Ft("<input name=\'callbackurl\' desc=\'The url Twitter should return to after going through the authorization prompt\'/>");
-        stringBuilder.Ft("<input name=\'verifier\' desc=\'The verifier code. Only available for OAUTH v1.0.\'/>");
-        stringBuilder.Ft("<input name=\'authtoken\' desc=\'The request token. Only available for OAUTH v1.0.\'/>");
-        stringBuilder.Ft("<input name=\'secret_key\' desc=\'The request token secret. Only available for OAUTH v1.0.\'/>");
-        stringBuilder.Ft("<input name=\'oauth_client_id\' desc=\'The consumer key for your twitter app.\'/>");
-        stringBuilder.Ft("<input name=\'oauth_client_secret\' desc=\'The consumer secret key for your twitter app.\'/>");
-        stringBuilder.Ft("<input name=\'authmode\' desc=\'Enter either APP or WEB. The mode to get auth request. If you choose the App mode, you do not need specify the verifier, token, secret_key both. It will launch your browser and auth your account. Only available for OAUTH v1.0.\' def=\'APP\'/>");
-        stringBuilder.Ft("<input name=\'use_app_only_authentication\' desc=\'Boolean indicating if you retrieving a token for an Application Only Login.\' default=\'false\'/>");
-        stringBuilder.Ft(TwitterConnectorBase.CommonInputs);
-        stringBuilder.Ft(TwitterConnectorBase.AuthOutputs);
-        stringBuilder.Ft("</mirorel:info>");
+        stringBuilder.Append("<mirorel:info desc=\'Authenticate to Twitter service. Gets the XAuth Token and Secret key associated with the User and Password provided.\'>");
+        stringBuilder.Append(TwitterConnectorBase.UserInputs);
+        stringBuilder.Append(TwitterConnectorBase.PasswordInput);
+        stringBuilder.Append("<input name=\'callbackurl\' desc=\'The url Twitter should return to after going through the authorization prompt\'/>");
+        stringBuilder.Append("<input name=\'verifier\' desc=\'The verifier code. Only available for OAUTH v1.0.\'/>");
+        stringBuilder.Append("<input name=\'authtoken\' desc=\'The request token. Only available for OAUTH v1.0.\'/>");
+        stringBuilder.Append("<input name=\'secret_key\' desc=\'The request token secret. Only available for OAUTH v1.0.\'/>");
+        stringBuilder.Append("<input name=\'oauth_client_id\' desc=\'The consumer key for your twitter app.\'/>");
+        stringBuilder.Append("<input name=\'oauth_client_secret\' desc=\'The consumer secret key for your twitter app.\'/>");
+        stringBuilder.Append("<input name=\'authmode\' desc=\'Enter either APP or WEB. The mode to get auth request. If you choose the App mode, you do not need specify the verifier, token, secret_key both. It will launch your browser and auth your account. Only available for OAUTH v1.0.\' def=\'APP\'/>");
+        stringBuilder.Append("<input name=\'use_app_only_authentication\' desc=\'Boolean indicating if you retrieving a token for an Application Only Login.\' default=\'false\'/>");
+        stringBuilder.Append(TwitterConnectorBase.CommonInputs);
+        stringBuilder.Append(TwitterConnectorBase.AuthOutputs);
+        stringBuilder.Append("</mirorel:info>");
         return stringBuilder.ToString();
     }
 
@@ -31,19 +31,19 @@ internal class TwitterAuthCommand : ICommand
     /// </summary>
     public void Execute(IOperationContext context) {
         TwitterConnector connector = new TwitterConnector(context);
-        if (!StringHelper.Ry(context.WQ("oauth_client_id")) && !StringHelper.Ry(context.WQ("oauth_client_secret")))
+        if (!StringHelper.IsNullOrEmpty(context.WQ("oauth_client_id")) && !StringHelper.IsNullOrEmpty(context.WQ("oauth_client_secret")))
         {
             // An empty authmode defaults to Web. The check is case-insensitive because of ToUpper.
-            String strVal = StringHelper.Pn(context.WQ("authmode"), "Web").ToUpper();
+            String strVal = StringHelper.IfEmpty(context.WQ("authmode"), "Web").ToUpper();
             if (strVal.Equals("APP") || strVal.Equals("WEB"))
             {
                 connector.SuccessMessage("Twitter Authorization Successful!");
                 connector.FailureMessage("Twitter Authorization Failed!");
-                if (!StringHelper.PL(context.WQ("use_app_only_authentication"), false))
+                if (!StringHelper.ParseBoolean(context.WQ("use_app_only_authentication"), false))
                 {
                     if (strVal.Equals("APP"))
                     {
-                        if (!StringHelper.Ry(context.WQ("callbackurl")))
+                        if (!StringHelper.IsNullOrEmpty(context.WQ("callbackurl")))
                         {
                             connector.Location(context.WQ("callbackurl"));
                         }
@@ -65,19 +65,19 @@ internal class TwitterAuthCommand : ICommand
                             {
                                 XmlReader xmlReader = new XmlReader(context);
                                 xmlReader.E(connector.Status(), "/errors");
-                                throw new ConnectorException(xmlReader.U().DH(0).LL("error@code"), xmlReader.U().DH(0).LL("error"));
+                                throw new ConnectorException(xmlReader.U().Get(0).LL("error@code"), xmlReader.U().Get(0).LL("error"));
                             }
                             JsonReader jsonReader = new JsonReader(context);
                             jsonReader.E(connector.Status(), "/errors");
-                            throw new ConnectorException(jsonReader.l().DH(0).LL("code"), jsonReader.l().DH(0).LL("message"));
+                            throw new ConnectorException(jsonReader.l().Get(0).LL("code"), jsonReader.l().Get(0).LL("message"));
                         }
                     }
                     else
                     {
-                        if (StringHelper.Ry(context.WQ("authtoken")))
+                        if (StringHelper.IsNullOrEmpty(context.WQ("authtoken")))
                         {
                             // Web mode without a token requires user and password.
-                            if (StringHelper.Ry(context.WQ("user")) && StringHelper.Ry(context.WQ("password")))
+                            if (StringHelper.IsNullOrEmpty(context.WQ("user")) && StringHelper.IsNullOrEmpty(context.WQ("password")))
                             {
                                 throw ErrorMessages.CreateException("Auth", "Either user/password or oauth access token/secret must be specified.", new Object[0]);
                             }
@@ -93,17 +93,17 @@ internal class TwitterAuthCommand : ICommand
                     connector.OAuthVersion("2.0");
                     connector.ConsumerKey("https://api.twitter.com/oauth2/token");
                     ItemBag parameters = connector.ExtraParameters();
-                    parameters.E("grant_type", "client_credentials");
+                    parameters.Add("grant_type", "client_credentials");
                     connector.ExtraParameters(parameters);
                     connector.LastError("client_credentials");
                     OAuthFlow.q((OAuthSettings)connector, context, true, 0);
                 }
 
-                // Client-credentials tokens are passed through StringHelper.RW before they are
+                // Client-credentials tokens are passed through StringHelper.UrlDecode before they are
                 // returned.
                 if (connector.LastError().Equals("client_credentials"))
                 {
-                    context.yL("access_token", StringHelper.RW(connector.Callback()));
+                    context.yL("access_token", StringHelper.UrlDecode(connector.Callback()));
                 }
                 else
                 {

@@ -37,11 +37,11 @@ namespace Twitter.Connector {
       // The command calls CollectResponse, so responses is filled when this returns. Only the
       // first response is read.
       context.IR(new TwitterAuthCommand(), request, this);
-      if (responses.G() > 0) {
-        Item response = (Item) responses.h(0);
+      if (responses.Count() > 0) {
+        Item response = (Item) responses.Get(0);
         if (response.i("access_token") > 0) {
           AccessToken = response.h("access_token");
-          if (!StringHelper.Ry(AccessToken)) {
+          if (!StringHelper.IsNullOrEmpty(AccessToken)) {
             try {
               // A failure to store the token is ignored. AccessToken still holds the value.
               connection.SetConnectionProperty("_persist_oauthaccesstoken", AccessToken);
@@ -50,7 +50,7 @@ namespace Twitter.Connector {
         }
         if (response.i("secret_key") > 0) {
           SecretKey = response.h("secret_key");
-          if (!StringHelper.Ry(SecretKey)) {
+          if (!StringHelper.IsNullOrEmpty(SecretKey)) {
             try {
               connection.SetConnectionProperty("_persist_oauthaccesstokensecret", SecretKey);
             } catch (System.Exception) { }

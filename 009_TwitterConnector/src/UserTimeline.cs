@@ -14,7 +14,7 @@ namespace Twitter.Connector {
         this.GetTimeline(this.Connection.Wu());
       }
       catch (Exception ex) {
-                throw new ApiException(StringHelper.KL(ex));
+                throw new ApiException(StringHelper.GetMessage(ex));
       }
     }
 
@@ -27,51 +27,51 @@ namespace Twitter.Connector {
                 ItemBag headers = new ItemBag();
 
                 // At least one of user_id or screen_name is required; both may be sent together.
-                if (StringHelper.Ry(userid) && StringHelper.Ry(screenname))
+                if (StringHelper.IsNullOrEmpty(userid) && StringHelper.IsNullOrEmpty(screenname))
                 {
                         throw ErrorMessages.CreateException("Status User Timeline", "The user_id or screen_name must be specified.", new object[0]);
                 }
-                if (!StringHelper.Ry(userid))
+                if (!StringHelper.IsNullOrEmpty(userid))
                 {
-                        headers.E("user_id", userid);
+                        headers.Add("user_id", userid);
                 }
-                if (!StringHelper.Ry(screenname))
+                if (!StringHelper.IsNullOrEmpty(screenname))
                 {
-                        headers.E("screen_name", screenname);
+                        headers.Add("screen_name", screenname);
                 }
-                if (!StringHelper.Ry(this.Connection.WQ("min_id")))
+                if (!StringHelper.IsNullOrEmpty(this.Connection.WQ("min_id")))
                 {
                         // min_id is passed through unchanged as since_id, which the service treats
                         // as exclusive.
-                        headers.E("since_id", this.Connection.WQ("min_id"));//Not since, but we're using the paging variable that will break if we off by 1
+                        headers.Add("since_id", this.Connection.WQ("min_id"));//Not since, but we're using the paging variable that will break if we off by 1
                 }
                 // A page token takes precedence over a caller max_id, so later pages keep moving
                 // backward.
-                if (!StringHelper.Ry(this.Connection.WQ("nextpagetoken")))
+                if (!StringHelper.IsNullOrEmpty(this.Connection.WQ("nextpagetoken")))
                 {
-                        headers.E("max_id", this.Connection.WQ("nextpagetoken"));
+                        headers.Add("max_id", this.Connection.WQ("nextpagetoken"));
                 }
-                else if (!StringHelper.Ry(this.Connection.WQ("max_id")))
+                else if (!StringHelper.IsNullOrEmpty(this.Connection.WQ("max_id")))
                 {
-                        headers.E("max_id", this.Connection.WQ("max_id"));
+                        headers.Add("max_id", this.Connection.WQ("max_id"));
                 }
 
                 if (this.Connection.WQ("trim_user").Equals("true"))
                 {
-                        headers.E("trim_user", this.Connection.WQ("trim_user"));
+                        headers.Add("trim_user", this.Connection.WQ("trim_user"));
                 }
 
                 // include_rts is sent only when include_retweets is not true, with true as the
                 // default when unset.
-                if (!StringHelper.PL(this.Connection.WQ("include_retweets"), true))
+                if (!StringHelper.ParseBoolean(this.Connection.WQ("include_retweets"), true))
                 {
-                        headers.E("include_rts", this.Connection.WQ("include_retweets"));
+                        headers.Add("include_rts", this.Connection.WQ("include_retweets"));
                 }
 
-                headers.E("tweet_mode", "extended");
+                headers.Add("tweet_mode", "extended");
 
                 // 200 is the largest page the endpoint returns.
-                headers.E("count", "200");//The list has a max of 200 statuses
+                headers.Add("count", "200");//The list has a max of 200 statuses
                 RequestInfo jsonFactory = new RequestInfo(evdefen);
                 RequestBuilder currentParser = new RequestBuilder(jsonFactory);
                 //Call webClient with our settings for a response
@@ -85,20 +85,20 @@ namespace Twitter.Connector {
     public String DescribeSchema() {
       //Create a new TextBuilder to build the metaData
       TextBuilder returnString = new TextBuilder();
-      returnString.Ft("<mirorel:info desc='Retrieves a timeline for the authenticated user or id. Only the most recent 3,200 tweets may be returned using this method.'>");
-      returnString.Ft(TwitterConnectorBase.AuthInputs);
-      returnString.Ft("<input name='user_id' desc='The ID of the user to return results for. Helpful for distinguishing when a valid user ID is also a valid screen name.' />");
-      returnString.Ft("<input name='screen_name' desc='The screen name of the user to return results for. Helpful for distinguishing when a valid screen name is also a user ID. ' />");
-      returnString.Ft("<input name='min_id' desc='Returns results with an ID greater than (that is, more recent than) the specified ID. There are limits to the number of Tweets which can be accessed through the API.' />");
-      returnString.Ft("<input name='max_id' desc='Returns results with an ID less than (that is, older than) or equal to the specified ID. ' />");
-      returnString.Ft("<input name='nextpagetoken' desc='A universal token representing the next page of results. In this instance we use max_id.' />");
-      returnString.Ft("<input name='trim_user' desc='When set to true, each tweet returned in a timeline will include a user object including only the status authors numerical ID. Default false.' values='true,false' default='false' />");
-      returnString.Ft("<input name='include_retweets' desc='When set to true, the timeline will contain native retweets (if they exist) in addition to the standard stream of tweets. The output format of retweeted tweets is identical to the representation you see in home_timeline. Default true.' values='true,false' default='true' />");
-      returnString.Ft(TwitterConnectorBase.CommonInputs);
-      returnString.Ft(TwitterConnectorBase.StatusSchema( ""));
-      returnString.Ft(TwitterConnectorBase.EntitiesSchema( ""));
-      returnString.Ft(TwitterConnectorBase.UserSchema("from_user_"));
-      returnString.Ft("</mirorel:info>");
+      returnString.Append("<mirorel:info desc='Retrieves a timeline for the authenticated user or id. Only the most recent 3,200 tweets may be returned using this method.'>");
+      returnString.Append(TwitterConnectorBase.AuthInputs);
+      returnString.Append("<input name='user_id' desc='The ID of the user to return results for. Helpful for distinguishing when a valid user ID is also a valid screen name.' />");
+      returnString.Append("<input name='screen_name' desc='The screen name of the user to return results for. Helpful for distinguishing when a valid screen name is also a user ID. ' />");
+      returnString.Append("<input name='min_id' desc='Returns results with an ID greater than (that is, more recent than) the specified ID. There are limits to the number of Tweets which can be accessed through the API.' />");
+      returnString.Append("<input name='max_id' desc='Returns results with an ID less than (that is, older than) or equal to the specified ID. ' />");
+      returnString.Append("<input name='nextpagetoken' desc='A universal token representing the next page of results. In this instance we use max_id.' />");
+      returnString.Append("<input name='trim_user' desc='When set to true, each tweet returned in a timeline will include a user object including only the status authors numerical ID. Default false.' values='true,false' default='false' />");
+      returnString.Append("<input name='include_retweets' desc='When set to true, the timeline will contain native retweets (if they exist) in addition to the standard stream of tweets. The output format of retweeted tweets is identical to the representation you see in home_timeline. Default true.' values='true,false' default='true' />");
+      returnString.Append(TwitterConnectorBase.CommonInputs);
+      returnString.Append(TwitterConnectorBase.StatusSchema( ""));
+      returnString.Append(TwitterConnectorBase.EntitiesSchema( ""));
+      returnString.Append(TwitterConnectorBase.UserSchema("from_user_"));
+      returnString.Append("</mirorel:info>");
       string xmlMetaData = returnString.ToString();
       return xmlMetaData;
     }
@@ -108,7 +108,7 @@ namespace Twitter.Connector {
     /// and would repeat that row; a missing id becomes 0 and yields -1.
     /// </summary>
     public void SetNextPage(IOperationContext output) {
-                output.Wn().eP("nextpage", (StringHelper.Px(output.Wn().LL("id"), 0L) - 1L).ToString());
+                output.Wn().eP("nextpage", (StringHelper.ParseInt64(output.Wn().LL("id"), 0L) - 1L).ToString());
                 output.Ws();
         }
     public void OnResponse(IResultSink<ExecutionContext2> e) {

@@ -4,36 +4,33 @@ using System.Collections.Generic;
 namespace SshTransport
 {
 	/// <summary>
-	/// List of the part's objects; n/GetCount give the count, V/GetAt the item at an index.
+	/// List of the part's objects; GetCount gives the count, GetAt the item at an index.
 	/// </summary>
 	internal class ObjectList<T> : List<T>
 	{
-		public int n() { return Count; }
 		public int GetCount() { return Count; }
-		public T V(int index) { return this[index]; }
 		public T GetAt(int index) { return this[index]; }
 	}
 
 	/// <summary>
-	/// Ordered list used as a queue of packets; U gives the count, Jh the item at an index.
+	/// Ordered list used as a queue of packets; GetCount gives the count, GetAt the item at an index.
 	/// </summary>
 	internal class PacketQueue<T> : List<T>
 	{
-		public int U() { return Count; }
-		public T Jh(int index) { return this[index]; }
+		public int GetCount() { return Count; }
+		public T GetAt(int index) { return this[index]; }
 	}
 
 	/// <summary>
-	/// Growable typed list; T copies it into an array, U gives the count, Jh the item at an index.
+	/// Growable typed list; ToArray copies it into an array, GetCount gives the count, GetAt the item
+	/// at an index.
 	/// </summary>
 	internal class ParameterCollection<TItem> : List<TItem>
 	{
-		public int U() { return Count; }
-		public TItem Jh(int index) { return this[index]; }
-		public TItem[] T(Type type) { return ToArray(); }
-		public TItem[] r() { return ToArray(); }
-		public void K(ICollection<TItem> items) { AddRange(items); }
-		public RowCursor<TItem> i() { return new RowCursor<TItem>(this); }
+		public int GetCount() { return Count; }
+		public TItem GetAt(int index) { return this[index]; }
+		public TItem[] ToArray(Type type) { return ToArray(); }
+		public RowCursor<TItem> GetCursor() { return new RowCursor<TItem>(this); }
 
 		/// <summary>The connection's property names (the engine's list) as this list.</summary>
 		public static implicit operator ParameterCollection<TItem>(global::ODataProvider.ValueList<TItem> items)
@@ -58,27 +55,23 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// Untyped list of ints and strings: c/T add, f/K read as int/string, O finds a string, n counts,
-	/// i clears.
+	/// Untyped list of ints and strings: Add adds, GetInt/GetString read as int/string, IndexOf finds
+	/// a string, GetCount counts, Clear clears.
 	/// </summary>
 	internal class ValueList : List<object>
 	{
-		public void c(int value) { Add(value); }
-		public void T(string value) { Add(value); }
-		public int f(int index) { return (int)this[index]; }
-		public string K(int index) { return (string)this[index]; }
-		public int O(string value) { return IndexOf(value); }
-		public int n() { return Count; }
-		public void i() { Clear(); }
+		public int GetInt(int index) { return (int)this[index]; }
+		public string GetString(int index) { return (string)this[index]; }
+		public int GetCount() { return Count; }
 	}
 
 	/// <summary>
-	/// Map from key to value; U puts a value, H reads it (default when the key is missing).
+	/// Map from key to value; Put puts a value, Get reads it (default when the key is missing).
 	/// </summary>
 	internal class MultiValueMap<K, V> : Dictionary<K, V>
 	{
-		public void U(K key, V value) { this[key] = value; }
-		public V H(K key)
+		public void Put(K key, V value) { this[key] = value; }
+		public V Get(K key)
 		{
 			V value;
 			return (key != null && TryGetValue(key, out value)) ? value : default(V);
@@ -92,7 +85,7 @@ namespace SshTransport
 	{
 		public NameMap() : base(StringComparer.OrdinalIgnoreCase) { }
 
-		public void w(object name, object value) { this[name] = value; }
-		public int i() { return Count; }
+		public void Put(object name, object value) { this[name] = value; }
+		public int GetCount() { return Count; }
 	}
 }

@@ -59,7 +59,7 @@ namespace SshTransport
 				if (c == '%' || c == '_') return true;
 				text.Append(c);
 			}
-			if (buffer != null) { buffer.S(0); buffer.Ld(text.ToString()); }
+			if (buffer != null) { buffer.SetLength(0); buffer.Append(text.ToString()); }
 			return false;
 		}
 
@@ -136,7 +136,7 @@ namespace SshTransport
 	internal static partial class CryptoUtil
 	{
 		/// <summary>Random bytes from the framework's generator.</summary>
-		public static byte[] ME(int count)
+		public static byte[] RandomBytes(int count)
 		{
 			byte[] result = new byte[count];
 			using (var rng = System.Security.Cryptography.RandomNumberGenerator.Create()) rng.GetBytes(result);

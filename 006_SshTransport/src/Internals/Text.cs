@@ -4,9 +4,9 @@ using System.Text;
 namespace SshTransport
 {
 	/// <summary>
-	/// Mutable text of the MySQL layer. SetText/eY replace the text, Append/ed add to it, GetText/V
-	/// read it, Clear/S empty it, GetLength/G measure it; SetBytes/AppendBytes/GetBytes hold raw
-	/// bytes (one char per byte).
+	/// Mutable text of the MySQL layer. SetText/eY replace the text, Append adds to it, GetText
+	/// reads it, Clear empties it, GetLength measures it, KeepRange cuts it; SetBytes/AppendBytes/
+	/// GetBytes hold raw bytes (one char per byte).
 	/// </summary>
 	internal class SqlTextBuilder
 	{
@@ -34,19 +34,15 @@ namespace SshTransport
 		}
 
 		public int eY(string value) { SetText(value); return text.Length; }
-		public void ed(string value) { text.Append(value); }
-		public void eQ(int value) { text.Append(value); }
-		public string V() { return GetText(); }
-		public void S() { Clear(); }
-		public int G() { return text.Length; }
+		public void Append(int value) { text.Append(value); }
 		/// <summary>Keeps length characters from start.</summary>
-		public void w(int start, int length) { SetText(GetText().Substring(start, length)); }
+		public void KeepRange(int start, int length) { SetText(GetText().Substring(start, length)); }
 
 		public override string ToString() { return GetText(); }
 	}
 
 	/// <summary>
-	/// String builder of the part; Ld appends and returns the buffer.
+	/// String builder of the part; Append appends and returns the buffer.
 	/// </summary>
 	internal class TextBuffer
 	{
@@ -55,14 +51,11 @@ namespace SshTransport
 		public TextBuffer() { }
 		public TextBuffer(string value) { builder.Append(value); }
 
-		public TextBuffer Ld(string value) { builder.Append(value); return this; }
-		public TextBuffer Ld(char value) { builder.Append(value); return this; }
-		public TextBuffer Ld(object value) { builder.Append(value); return this; }
-		public TextBuffer BC(string value) { builder.Append(value); return this; }
-		public TextBuffer BC(char value) { builder.Append(value); return this; }
-		public void S(int length) { builder.Length = length; }
-		public int K() { return builder.Length; }
-		public string r() { return builder.ToString(); }
+		public TextBuffer Append(string value) { builder.Append(value); return this; }
+		public TextBuffer Append(char value) { builder.Append(value); return this; }
+		public TextBuffer Append(object value) { builder.Append(value); return this; }
+		public void SetLength(int length) { builder.Length = length; }
+		public int Length() { return builder.Length; }
 		public override string ToString() { return builder.ToString(); }
 	}
 
@@ -119,8 +112,8 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// Byte source over an array: pN reads one byte (-1 at the end), QM reads a range, pe counts
-	/// the bytes left.
+	/// Byte source over an array: ReadByte reads one byte (-1 at the end), Read reads a range,
+	/// Remaining counts the bytes left.
 	/// </summary>
 	internal class ByteSource
 	{
@@ -129,9 +122,9 @@ namespace SshTransport
 
 		public ByteSource(byte[] data) { this.data = data ?? new byte[0]; }
 
-		public int pN() { return position < data.Length ? data[position++] : -1; }
-		public long pe() { return data.Length - position; }
-		public int QM(byte[] target, int offset, int count)
+		public int ReadByte() { return position < data.Length ? data[position++] : -1; }
+		public long Remaining() { return data.Length - position; }
+		public int Read(byte[] target, int offset, int count)
 		{
 			if (count > data.Length - position)
 			{
@@ -144,14 +137,14 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// Pool of large receive buffers: O takes one of at least the size, n(buffer) gives one back,
-	/// n() drops them all.
+	/// Pool of large receive buffers: Take takes one of the size, Return(buffer) gives one back,
+	/// Clear() drops them all.
 	/// </summary>
 	internal class BufferPool
 	{
 		private System.Collections.Generic.List<byte[]> free = new System.Collections.Generic.List<byte[]>();
 
-		public byte[] O(int size)
+		public byte[] Take(int size)
 		{
 			lock (free)
 			{
@@ -168,8 +161,8 @@ namespace SshTransport
 			return new byte[size];
 		}
 
-		public void n(byte[] buffer) { lock (free) free.Add(buffer); }
-		public void n() { lock (free) free.Clear(); }
+		public void Return(byte[] buffer) { lock (free) free.Add(buffer); }
+		public void Clear() { lock (free) free.Clear(); }
 	}
 
 	internal interface IByteReader

@@ -4,30 +4,21 @@ using System;
 using System.Collections;
 using System.Collections.Generic;
 
-/// <summary>A growable list; the obfuscated members are the names the part's files call.</summary>
+/// <summary>A growable list, with the members the part's files call.</summary>
 internal class ItemList<T> : List<T>
 {
     public ItemList() { }
     public ItemList(int capacity) : base(capacity) { }
     public ItemList(IEnumerable<T> items) : base(items) { }
-    public int E() => Count;
     public int Size() => Count;
-    public T M(int i) => this[i];
     public T Lookup(int i) => this[i];
-    public T k(int i) => this[i];
-    public T f(int i) => this[i];
-    public int k() => Count;
-    public T Od(int i) => this[i];
     public T Get(int i) => this[i];
     public void Set(int i, T item) => this[i] = item;
     /// <summary>The items as an array (of the element type given).</summary>
-    public T[] u(Type elementType) => ToArray();
     public T[] ToArray(Type elementType) => ToArray();
     public int GetCount() => Count;
-    public void o(int i) => RemoveAt(i);
-    public void G(int i) => RemoveAt(i);
-    public void s(T item, int i) => Insert(i, item);
-    public RowEnumerator<T> u() => new RowEnumerator<T>(this);
+    public void InsertAt(T item, int i) => Insert(i, item);
+    public RowEnumerator<T> GetRowEnumerator() => new RowEnumerator<T>(this);
     /// <summary>The items in their natural order (strings ordinally, rows by their ColumnName).</summary>
     public ItemList<T> Sorted()
     {
@@ -72,23 +63,18 @@ internal class TypeMap<TKey, TValue> : IEnumerable<KeyValuePair<TKey, TValue>>
     public TypeMap() { map = new Dictionary<TKey, TValue>(); }
     public TypeMap(IEqualityComparer<TKey> comparer) { map = new Dictionary<TKey, TValue>(comparer); }
     public int Count => map.Count;
-    public int b() => map.Count;
-    public void Add(TKey key, TValue value) { b(key, value); }
+    public void Add(TKey key, TValue value) { Put(key, value); }
     /// <summary>Puts a value, replacing the one held under the key.</summary>
-    public void b(TKey key, TValue value)
+    public void Put(TKey key, TValue value)
     {
         if (!map.ContainsKey(key)) order.Add(key);
         map[key] = value;
     }
-    public void Q(TKey key, TValue value) { b(key, value); }
-    public void Put(TKey key, TValue value) { b(key, value); }
     /// <summary>A walker over a copy of the keys (the map may change meanwhile).</summary>
     public DictionaryCursor GetKeyCursor() => new DictionaryCursor(order);
     public bool ContainsKey(TKey key) => key != null && map.ContainsKey(key);
     /// <summary>The value under the key, or the default when there is none.</summary>
-    public TValue h(TKey key) { TValue v; return key != null && map.TryGetValue(key, out v) ? v : default(TValue); }
-    public TValue T(TKey key) => h(key);
-    public TValue Get(TKey key) => h(key);
+    public TValue Get(TKey key) { TValue v; return key != null && map.TryGetValue(key, out v) ? v : default(TValue); }
     public void Remove(TKey key) { if (map.Remove(key)) order.Remove(key); }
     public void Clear() { map.Clear(); order.Clear(); }
     public IList<TKey> Keys => order;
@@ -109,21 +95,18 @@ internal class ColumnMap<TKey, TValue> : TypeMap<TKey, TValue>
 internal class ColumnMap : TypeMap<object, object>
 {
     public DictionaryCursor GetCursor() => new DictionaryCursor(this);
-    public DictionaryCursor L() => GetCursor();
-    public object GetValue(object key) => h(key);
-    public void add(object key, object value) => b(key, value);
+    public object GetValue(object key) => Get(key);
+    public void add(object key, object value) => Put(key, value);
 }
 
-/// <summary>Walks the keys of a map: Cd()/CanRead() move on, CR()/GetCurrent() give the key.</summary>
+/// <summary>Walks the keys of a map: MoveNext()/CanRead() move on, GetCurrent() gives the key.</summary>
 internal class DictionaryCursor
 {
     private readonly object[] keys;
     private int index = -1;
     public DictionaryCursor(ColumnMap map) { keys = new List<object>(map.Keys).ToArray(); }
     public DictionaryCursor(IEnumerable keys) { List<object> copy = new List<object>(); foreach (object k in keys) copy.Add(k); this.keys = copy.ToArray(); }
-    public bool Cd() => ++index < keys.Length;
-    public bool MoveNext() => Cd();
-    public bool CanRead() => Cd();
-    public object CR() => keys[index];
+    public bool MoveNext() => ++index < keys.Length;
+    public bool CanRead() => MoveNext();
     public object GetCurrent() => keys[index];
 }

@@ -24,14 +24,12 @@ namespace RssDataProvider
         /// <summary>A map sized for a number of keys (the size is only a hint).</summary>
         public ClaimCollection(int capacity) : this() { }
 
-        public void Put(string key, object value) => b(key, value);
-
         public int GetCount() => Count;
 
         public bool Contains(string key) => ContainsKey(key);
 
-        /// <summary>The keys, walked with Cd (next) and CR (the current key).</summary>
-        public ClaimEnumerator L() => new ClaimEnumerator(new List<string>(Keys));
+        /// <summary>The keys, walked with MoveNext and GetCurrent (the current key).</summary>
+        public ClaimEnumerator GetKeyEnumerator() => new ClaimEnumerator(new List<string>(Keys));
     }
 
     internal sealed class ClaimEnumerator
@@ -41,9 +39,9 @@ namespace RssDataProvider
 
         public ClaimEnumerator(List<string> keys) { this.keys = keys; }
 
-        public bool Cd() => ++index < keys.Count;
+        public bool MoveNext() => ++index < keys.Count;
 
-        public object CR() => keys[index];
+        public object GetCurrent() => keys[index];
     }
 
     /// <summary>A list of values of any kind (the values of one positional row).</summary>
@@ -617,7 +615,7 @@ namespace RssDataProvider
     {
         public static string GetErrorMessage(Exception e)
         {
-            string message = StringUtil2.Ag(e);
+            string message = StringUtil2.GetMessage(e);
             for (Exception inner = e.InnerException; inner != null; inner = inner.InnerException)
             {
                 if (!message.Contains(inner.Message)) message += " " + inner.Message;
@@ -644,7 +642,7 @@ namespace RssDataProvider
         /// <summary>Whether the table (or, unnamed, the query's one table) has the column.</summary>
         public bool HasColumn(string table, string column)
         {
-            IRowReader columns = table == null ? null : tables.h(table.ToLower());
+            IRowReader columns = table == null ? null : tables.Get(table.ToLower());
             if (columns == null) foreach (KeyValuePair<string, IRowReader> t in tables) { columns = t.Value; break; }
             return columns == null || columns.GetColumnIndex(column, null) >= 0;
         }

@@ -1,6 +1,6 @@
 // Small helpers of the part written from their callers: the pooled-connection record and the error
-// result of RssWebRequest.cs, the JSON reader its error parser walks, the message localization of
-// rrsoa.cs, and the exception family these name.
+// result of ConnectionPool.cs, the JSON reader its error parser walks, the message localization of
+// OAuthContext.cs, and the exception family these name.
 namespace RssDataProvider
 {
     using System;
@@ -57,18 +57,18 @@ namespace RssDataProvider
 
         public PooledConnection(string key, int id) { this.key = key; this.id = id; }
 
-        public string T() => key;
+        public string GetKey() => key;
         /// <summary>Whether the connection can still be used.</summary>
-        public bool f() => open;
+        public bool IsOpen() => open;
         /// <summary>Marks the connection as taken.</summary>
-        public void s() { inUse = true; }
+        public void MarkInUse() { inUse = true; }
         /// <summary>Closes the connection.</summary>
-        public void o() { open = false; inUse = false; }
+        public void Close() { open = false; inUse = false; }
         /// <summary>Sets the idle deadline (milliseconds) and marks it free.</summary>
-        public void o(long deadline) { expiry = deadline; inUse = false; }
-        public long u() => expiry;
-        public string r() => url;
-        public void i(string value) { url = value; }
+        public void MarkIdle(long deadline) { expiry = deadline; inUse = false; }
+        public long GetExpiry() => expiry;
+        public string GetUrl() => url;
+        public void SetUrl(string value) { url = value; }
         public int GetId() => id;
     }
 

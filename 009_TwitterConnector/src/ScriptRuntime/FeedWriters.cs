@@ -62,7 +62,7 @@ namespace Twitter.Connector
                 bmu = output.h("odata:namespace");
             bmv = output.h("odata:name") ?? "";
             bmx = bmv;
-            W = StringHelper2.V(output.h("odata:entry"), "true");
+            W = StringHelper2.EqualsIgnoreCase(output.h("odata:entry"), "true");
             ReadVersion(context);
             string select = RequestInput.h("odata:select") ?? "";
             if (select.Length > 0)
@@ -70,12 +70,12 @@ namespace Twitter.Connector
                 bnc = false;
                 foreach (string column in select.Split(','))
                     if (column.Trim().Length > 0)
-                        bna.E(column.Trim(), new FeedColumn(column.Trim(), "string"));
+                        bna.Add(column.Trim(), new FeedColumn(column.Trim(), "string"));
             }
             string expand = RequestInput.h("odata:expand") ?? "";
             foreach (string table in expand.Split(','))
                 if (table.Trim().Length > 0)
-                    D.E(table.Trim(), table.Trim());
+                    D.Add(table.Trim(), table.Trim());
         }
 
         protected internal virtual bool CanWriteNested()
@@ -125,13 +125,13 @@ namespace Twitter.Connector
             C = new TextBuilder();
             string key = row.h("odata:key");
             if (!Helpers.X(key))
-                C.Ft("(").Ft(key).Ft(")");
+                C.Append("(").Append(key).Append(")");
         }
 
         /// <summary>The column of a name: its FeedColumn, or the name itself as a string.</summary>
         protected internal FeedColumn p(string name)
         {
-            return (FeedColumn)bna.q(name) ?? new FeedColumn(name, "string");
+            return (FeedColumn)bna.Get(name) ?? new FeedColumn(name, "string");
         }
 
         /// <summary>The address of the next page: the set's address with the skip token, or null.</summary>
@@ -165,7 +165,7 @@ namespace Twitter.Connector
         public void WriteError(ExecutionContext context, ConnectorException error)
         {
             BeginEntry(context, error);
-            F.Ft("{\"error\":{\"message\":\"").Ft(JsonEscaper.X(ErrorFormatter.r(error))).Ft("\"}}");
+            F.Append("{\"error\":{\"message\":\"").Append(JsonEscaper.X(ErrorFormatter.r(error))).Append("\"}}");
             WW(context);
         }
 
@@ -210,7 +210,7 @@ namespace Twitter.Connector
 
         public void WriteError(ExecutionContext context, ConnectorException error)
         {
-            F.Ft(ErrorFormatter.r(error));
+            F.Append(ErrorFormatter.r(error));
             WW(context);
         }
 

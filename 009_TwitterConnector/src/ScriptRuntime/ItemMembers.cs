@@ -41,8 +41,8 @@ namespace Twitter.Connector
             Remove(name);
             if (values == null)
                 return;
-            for (int n = 0; n < values.G(); n++)
-                attributes.Add(new ItemAttribute(name, Convert.ToString(values.h(n))));
+            for (int n = 0; n < values.Count(); n++)
+                attributes.Add(new ItemAttribute(name, Convert.ToString(values.Get(n))));
         }
 
         /// <summary>Declares a namespace prefix (xmlns:prefix).</summary>
@@ -70,7 +70,7 @@ namespace Twitter.Connector
             foreach (ItemAttribute a in attributes)
                 if (string.Equals(a.Name, name, StringComparison.OrdinalIgnoreCase))
                     values.Add(a.Value);
-            return values.G() == 0 ? null : values;
+            return values.Count() == 0 ? null : values;
         }
 
         /// <summary>The number of values under name.</summary>
@@ -134,24 +134,13 @@ namespace Twitter.Connector
 
     internal partial class ItemList
     {
-        /// <summary>The item at index (the same as h).</summary>
-        public object V(int index)
-        {
-            return items[index];
-        }
-
         /// <summary>Sets the item at index.</summary>
-        public void E(object item, int index)
+        public void Set(object item, int index)
         {
             items[index] = item;
         }
 
-        public void X(object item)
-        {
-            items.Add(item);
-        }
-
-        public Cursor Y()
+        public Cursor GetCursor()
         {
             return new Cursor(items.ToArray());
         }
@@ -159,27 +148,27 @@ namespace Twitter.Connector
 
     internal partial class ItemBag
     {
-        public void E(object key, object value)
+        public void Add(object key, object value)
         {
-            E((string)key, value);
+            Add((string)key, value);
         }
 
-        public object q(object key)
+        public object Get(object key)
         {
-            return q((string)key);
+            return Get((string)key);
         }
     }
 
     internal partial class TextBuilder
     {
-        public TextBuilder Ft(TextBuilder text)
+        public TextBuilder Append(TextBuilder text)
         {
             sb.Append(text.ToString());
             return this;
         }
 
         /// <summary>Removes the characters from start up to end.</summary>
-        public void q(int start, int end)
+        public void Remove(int start, int end)
         {
             sb.Remove(start, end - start);
         }

@@ -58,8 +58,8 @@ internal sealed class BinaryOperation : ExpressionNode
 			return "#Error!";
 		}
 		return EvaluateStrings(
-			ExpressionNode.f(rightValue) ? JsonText.XA(ExpressionNode.j(rightValue)) : rightValue.ToString(),
-			ExpressionNode.f(leftValue) ? JsonText.XA(ExpressionNode.j(leftValue)) : leftValue.ToString());
+			ExpressionNode.f(rightValue) ? JsonText.FromDouble(ExpressionNode.j(rightValue)) : rightValue.ToString(),
+			ExpressionNode.f(leftValue) ? JsonText.FromDouble(ExpressionNode.j(leftValue)) : leftValue.ToString());
 	}
     private object EvaluateStrings(string right, string left)
 	{
@@ -82,28 +82,28 @@ internal sealed class BinaryOperation : ExpressionNode
 		case OpNotEqual:
 			return left.Equals(right) ? 0 : 1;
 		case OpLike:
-			return TextComparer.u(left, right) ? 1 : 0;
+			return TextComparer.MatchesLike(left, right) ? 1 : 0;
 		case OpMatches:
 			return new Regex(right).Match(left).Success ? 1 : 0;
 		case OpAnd:
 			try
 			{
 				// AND and OR first try parsing both sides as booleans. If that throws, any value
-				// that is not empty by JsonText.XO counts as true.
-				return JsonText.CQ(left, false) && JsonText.CQ(right, false) ? 1 : 0;
+				// that is not empty by JsonText.IsNullOrEmpty counts as true.
+				return JsonText.ToBoolean(left, false) && JsonText.ToBoolean(right, false) ? 1 : 0;
 			}
 			catch (Exception)
 			{
-				return !JsonText.XO(left) && !JsonText.XO(right) ? 1 : 0;
+				return !JsonText.IsNullOrEmpty(left) && !JsonText.IsNullOrEmpty(right) ? 1 : 0;
 			}
 		case OpOr:
 			try
 			{
-				return JsonText.CQ(left, false) || JsonText.CQ(right, false) ? 1 : 0;
+				return JsonText.ToBoolean(left, false) || JsonText.ToBoolean(right, false) ? 1 : 0;
 			}
 			catch (Exception)
 			{
-				return !JsonText.XO(left) || !JsonText.XO(right) ? 1 : 0;
+				return !JsonText.IsNullOrEmpty(left) || !JsonText.IsNullOrEmpty(right) ? 1 : 0;
 			}
 		default:
 			return "#Error!";
@@ -185,14 +185,14 @@ internal sealed class Tokenizer
     private int options = 0;
     public Tokenizer(string expression, int options)
 	{
-		text = JsonText.XR(expression);
+		text = JsonText.CheckNull(expression);
 		this.position = 0;
 		this.tokenState = TokenNone;
 		this.options = options;
 	}
     public bool HasMoreCharacters()
 	{
-		return !JsonText.XO(text) && this.position < text.Length;
+		return !JsonText.IsNullOrEmpty(text) && this.position < text.Length;
 	}
     public string ReadToken()
 	{
@@ -254,7 +254,7 @@ internal sealed class Tokenizer
 						{
 							quoteState = QuoteDouble;
 						}
-						token.Be(c);
+						token.Append(c);
 					}
 					continue;
 				}
@@ -272,11 +272,11 @@ internal sealed class Tokenizer
 				if (this.tokenState == TokenOperand)
 				{
 					// A leading '.' gets a 0 in front, so ".5" becomes "0.5".
-					if (c == '.' && token.s() == 0)
+					if (c == '.' && token.Length() == 0)
 					{
-						token.Be('0');
+						token.Append('0');
 					}
-					token.Be(c);
+					token.Append(c);
 				}
 				else if (this.tokenState == TokenOperator)
 				{
@@ -289,9 +289,9 @@ internal sealed class Tokenizer
 				{
 					this.tokenState = TokenOperand;
 				}
-				if (token.s() > 0)
+				if (token.Length() > 0)
 				{
-					token.Be(c);
+					token.Append(c);
 				}
 				else
 				{
@@ -305,7 +305,7 @@ internal sealed class Tokenizer
 					{
 						return "0";
 					}
-					token.Be(c);
+					token.Append(c);
 				}
 			}
 			else
@@ -316,7 +316,7 @@ internal sealed class Tokenizer
 				}
 				if (this.tokenState == TokenOperator)
 				{
-					token.Be(c);
+					token.Append(c);
 					switch (c)
 					{
 					case '*':
@@ -373,7 +373,7 @@ internal sealed class Tokenizer
 		{
 			return false;
 		}
-		if (!StringHelper.D(text, this.position, this.position + length).ToLower().Equals(keyword.ToLower()))
+		if (!StringHelper.Substring(text, this.position, this.position + length).ToLower().Equals(keyword.ToLower()))
 		{
 			return false;
 		}
@@ -386,7 +386,7 @@ internal sealed class Tokenizer
 		{
 			return false;
 		}
-		token.Be(expected);
+		token.Append(expected);
 		this.position++;
 		return true;
 	}
@@ -452,13 +452,13 @@ internal class LruCache<TKey, TValue>
 				// pair is not atomic.
 				throw new FtpException("LRUCache", "Invalid key.");
 			}
-			TValue value = values.M(index);
-			this.keys.G(index);
-			values.G(index);
+			TValue value = values.Get(index);
+			this.keys.RemoveAt(index);
+			values.RemoveAt(index);
 			// On a hit the entry is moved to the front, so the list stays ordered from most to
 			// least recently used.
-			this.keys.s(key, 0);
-			values.s(value, 0);
+			this.keys.InsertAt(key, 0);
+			values.InsertAt(value, 0);
 			return value;
 		}
 	}
@@ -469,16 +469,16 @@ internal class LruCache<TKey, TValue>
 			int index = this.keys.IndexOf(key);
 			if (index >= 0)
 			{
-				this.keys.G(index);
-				values.G(index);
+				this.keys.RemoveAt(index);
+				values.RemoveAt(index);
 			}
-			else if (this.keys.E() == capacity)
+			else if (this.keys.Size() == capacity)
 			{
-				this.keys.G(this.keys.E() - 1);
-				values.G(values.E() - 1);
+				this.keys.RemoveAt(this.keys.Size() - 1);
+				values.RemoveAt(values.Size() - 1);
 			}
-			this.keys.s(key, 0);
-			values.s(value, 0);
+			this.keys.InsertAt(key, 0);
+			values.InsertAt(value, 0);
 		}
 	}
 }
@@ -519,7 +519,7 @@ internal class FieldTypeCache
 	{
 		if (detectors.ContainsKey(column))
 		{
-			return detectors.h(column).GetTypeName();
+			return detectors.Get(column).GetTypeName();
 		}
 		return "unknown";
 	}
@@ -527,7 +527,7 @@ internal class FieldTypeCache
 	{
 		if (detectors.ContainsKey(column))
 		{
-			return detectors.h(column).GetSize();
+			return detectors.Get(column).GetSize();
 		}
 		return -1;
 	}
@@ -539,11 +539,11 @@ internal class FieldTypeCache
 	{
 		if (detectors.ContainsKey(column))
 		{
-			return detectors.h(column).Detect(value);
+			return detectors.Get(column).Detect(value);
 		}
 		FieldTypeDetector detector = new FieldTypeDetector(column, detectBoolean, detectCurrency, detectDate, detectDateTime, detectDouble, detectInteger, detectLong, trackLength);
 		detector.SetPercentAllowed(percentAllowed);
-		if (!JsonText.XO(culture))
+		if (!JsonText.IsNullOrEmpty(culture))
 		{
 			detector.SetCulture(culture);
 		}
@@ -552,7 +552,7 @@ internal class FieldTypeCache
 			detector.SetFormats(formats);
 		}
 		string type = detector.Detect(value);
-		detectors.b(column, detector);
+		detectors.Put(column, detector);
 		this.columnNames.Add(column);
 		return type;
 	}
@@ -560,7 +560,7 @@ internal class FieldTypeCache
 	{
 		if (detectors.ContainsKey(column))
 		{
-			detectors.h(column).SetDeclaredType(declaredType);
+			detectors.Get(column).SetDeclaredType(declaredType);
 		}
 		else
 		{
@@ -568,7 +568,7 @@ internal class FieldTypeCache
 			// this cache's detection flags.
 			FieldTypeDetector detector = new FieldTypeDetector(column);
 			detector.SetDeclaredType(declaredType);
-			detectors.b(column, detector);
+			detectors.Put(column, detector);
 		}
 	}
 }
@@ -623,7 +623,7 @@ internal class FieldTypeDetector
 	}
     public void SetCulture(string cultureName)
 	{
-		if (JsonText.XO(cultureName))
+		if (JsonText.IsNullOrEmpty(cultureName))
 		{
 			culture = CultureInfo.InvariantCulture.ToString();
 		}
@@ -640,7 +640,7 @@ internal class FieldTypeDetector
 	}
     public string Detect(string value)
 	{
-		if (!JsonText.XO(value))
+		if (!JsonText.IsNullOrEmpty(value))
 		{
 			if (trackLength && value.Length > maxLength)
 			{
@@ -678,12 +678,12 @@ internal class FieldTypeDetector
 					if ((c >= 'A' && c <= 'Z') || (c >= 'a' && c <= 'z'))
 					{
 						// A t or f letter keeps boolean only for a one-letter value or for exactly
-						// "true" or "false", as matched by StringHelper.P.
+						// "true" or "false", as matched by StringHelper.EqualsIgnoreCase.
 						if (isBoolean)
 						{
 							if (c == 't' || c == 'T' || c == 'f' || c == 'F')
 							{
-								if (value.Length > 1 && !StringHelper.P(value, "true") && !StringHelper.P(value, "false"))
+								if (value.Length > 1 && !StringHelper.EqualsIgnoreCase(value, "true") && !StringHelper.EqualsIgnoreCase(value, "false"))
 								{
 									isBoolean = false;
 								}
@@ -886,14 +886,14 @@ internal class FieldTypeDetector
 				{
 					try
 					{
-						cultureInfo = !JsonText.XO(culture) ? CultureInfo.GetCultureInfo(culture) : CultureInfo.InvariantCulture;
+						cultureInfo = !JsonText.IsNullOrEmpty(culture) ? CultureInfo.GetCultureInfo(culture) : CultureInfo.InvariantCulture;
 						ValueParser parsed = parser.p(value, format, false, true, true, cultureInfo, true);
-						// The first parsed value whose text before a comma passes JsonText.AS
+						// The first parsed value whose text before a comma passes JsonText.IsNumber
 						// clears both date flags. That check runs once per detector, because
 						// checkCommaPrefix is then cleared.
 						if (checkCommaPrefix)
 						{
-							if (value.IndexOf(',') > 0 && JsonText.AS(value.Substring(0, value.IndexOf(','))))
+							if (value.IndexOf(',') > 0 && JsonText.IsNumber(value.Substring(0, value.IndexOf(','))))
 							{
 								isDate = false;
 								isDateTime = false;
@@ -914,7 +914,7 @@ internal class FieldTypeDetector
 			}
 			else
 			{
-				cultureInfo = !JsonText.XO(culture) ? CultureInfo.GetCultureInfo(culture) : CultureInfo.InvariantCulture;
+				cultureInfo = !JsonText.IsNullOrEmpty(culture) ? CultureInfo.GetCultureInfo(culture) : CultureInfo.InvariantCulture;
 				DateTime parsedDate;
 				if (DateTime.TryParse(value, cultureInfo, DateTimeStyles.AssumeLocal, out parsedDate))
 				{
@@ -924,7 +924,7 @@ internal class FieldTypeDetector
 					}
 					if (checkCommaPrefix)
 					{
-						if (value.IndexOf(',') > 0 && JsonText.AS(value.Substring(0, value.IndexOf(','))))
+						if (value.IndexOf(',') > 0 && JsonText.IsNumber(value.Substring(0, value.IndexOf(','))))
 						{
 							isDate = false;
 							isDateTime = false;
@@ -993,7 +993,7 @@ internal class FieldTypeDetector
 		isDateTime = false;
 		isBoolean = false;
 		string type = declaredType.ToLower();
-		if (!StringHelper.P(type, "string"))
+		if (!StringHelper.EqualsIgnoreCase(type, "string"))
 		{
 			if (type.Equals("int") || type.Equals("integer") || type.Equals("int32"))
 			{
@@ -1134,7 +1134,7 @@ internal class Utf8ByteBuffer
 			// end is exclusive, so count is the number of bytes copied.
 			int count = end - start;
 			EnsureCapacity(count);
-			ArrayUtil.S(bytes, start, buffer, this.length, count);
+			ArrayUtil.Copy(bytes, start, buffer, this.length, count);
 			this.length += count;
 		}
 		return this;
@@ -1150,7 +1150,7 @@ internal class Utf8ByteBuffer
 		// Out-of-range or empty ranges are ignored rather than thrown; end is exclusive.
 		if (0 <= start && start < end && end <= this.length)
 		{
-			ArrayUtil.S(buffer, end, buffer, start, this.length - end);
+			ArrayUtil.Copy(buffer, end, buffer, start, this.length - end);
 			this.length -= end - start;
 		}
 		return this;
@@ -1163,7 +1163,7 @@ internal class Utf8ByteBuffer
 			// Grows to the needed size plus a quarter. For example, 256 bytes holding 250 with 20
 			// more needed becomes 270 + 67 = 337.
 			byte[] grown = new byte[needed + needed / 4];
-			ArrayUtil.S(buffer, 0, grown, 0, this.length);
+			ArrayUtil.Copy(buffer, 0, grown, 0, this.length);
 			buffer = grown;
 			if (collectOnGrow)
 			{
@@ -1174,7 +1174,7 @@ internal class Utf8ByteBuffer
     public byte[] ToArray()
 	{
 		byte[] result = new byte[this.length];
-		ArrayUtil.S(buffer, 0, result, 0, this.length);
+		ArrayUtil.Copy(buffer, 0, result, 0, this.length);
 		return result;
 	}
     public int GetLength()
@@ -1221,13 +1221,13 @@ internal class Utf8ByteBuffer
 		// Only the complete prefix is decoded, as UTF-8 whatever SetEncoding chose. The held-back
 		// bytes stay at the front of the buffer so a character split across reads joins its
 		// remaining bytes on the next append.
-		string text = JsonText.v(buffer, 0, this.length - incomplete, "utf-8");
+		string text = JsonText.GetString(buffer, 0, this.length - incomplete, "utf-8");
 		RemoveRange(0, this.length - incomplete);
 		return text;
 	}
     public string ToText()
 	{
-		return JsonText.v(buffer, 0, this.length, this.encoding);
+		return JsonText.GetString(buffer, 0, this.length, this.encoding);
 	}
 }
 

@@ -308,7 +308,7 @@ namespace RssDataProvider
             {
                 value = "";
             }
-            cond1 = StringUtil2.XO(value);
+            cond1 = StringUtil2.IsNullOrEmpty(value);
             if (!cond1)
             {
                 value = value.ToUpper();
@@ -558,7 +558,7 @@ namespace RssDataProvider
         }
         public void SetJwtCertStoreTypeByName(string value)
         {
-            int val = StringUtil2.Je(value);
+            int val = StringUtil2.ToInt(value, 0);
             bool cond1 = (value == null);
             if (!cond1)
             {
@@ -788,11 +788,11 @@ namespace RssDataProvider
             oAuthContext.SetSignMethod(configuration.vI("sign_method"));
             oAuthContext.SetGrantType(configuration.vI("grant_type"));
             oAuthContext.SetPostData(configuration.vI("post_data"));
-            oAuthContext.SetParameters(StringUtil2.wO(configuration.vU(), "param:*"));
+            oAuthContext.SetParameters(StringUtil2.GetPrefixedValues(configuration.vU(), "param:*"));
             {
-                if (!StringUtil2.XO(configuration.vI("state")))
+                if (!StringUtil2.IsNullOrEmpty(configuration.vI("state")))
                 {
-                    oAuthContext.GetParameters().Q("state", configuration.vI("state"));
+                    oAuthContext.GetParameters().Put("state", configuration.vI("state"));
                 }
             }
             oAuthContext.SetAuthorizeUrl(configuration.vI("authorize_url"));
@@ -803,9 +803,9 @@ namespace RssDataProvider
 
             oAuthContext.SetLogFile(configuration.vI("logfile"));
             oAuthContext.SetVerbosity(configuration.vI("verbosity"));
-            oAuthContext.SetHideRequestFromLogFile(StringUtil2.CQ(configuration.vI("hiderequestfromlogfile"), false));
+            oAuthContext.SetHideRequestFromLogFile(StringUtil2.ToBoolean(configuration.vI("hiderequestfromlogfile"), false));
 
-            oAuthContext.SetUseJwt(StringUtil2.CQ(configuration.vI("oauth_use_jwt"), false));
+            oAuthContext.SetUseJwt(StringUtil2.ToBoolean(configuration.vI("oauth_use_jwt"), false));
             oAuthContext.SetJwtIssuer(configuration.vI("jwt_issuer"));
             oAuthContext.SetJwtSubject(configuration.vI("jwt_subject"));
             oAuthContext.SetJwtAudience(configuration.vI("jwt_audience"));
@@ -816,9 +816,9 @@ namespace RssDataProvider
             oAuthContext.SetJwtCertStore(configuration.vI("jwt_cert_store"));
             oAuthContext.SetJwtCertStorePassword(configuration.vI("jwt_cert_store_password"));
             oAuthContext.SetJwtCertSubject(configuration.vI("jwt_cert_subject"));
-            oAuthContext.SetJwtValidityTime(StringUtil2.Cv(configuration.vI("jwt_validity_time"), 3600));
+            oAuthContext.SetJwtValidityTime(StringUtil2.ToInt(configuration.vI("jwt_validity_time"), 3600));
 
-            oAuthContext.SetWebServerTimeout(StringUtil2.Cv(configuration.vI("webservertimeout"), 120));
+            oAuthContext.SetWebServerTimeout(StringUtil2.ToInt(configuration.vI("webservertimeout"), 120));
 
             oAuthContext.SetSslCert(configuration.vI("SSLCert"));
         
@@ -862,11 +862,11 @@ namespace RssDataProvider
             oAuthContext.SetSignMethod(configuration.CC("sign_method"));
             oAuthContext.SetGrantType(configuration.CC("grant_type"));
             oAuthContext.SetPostData(configuration.CC("post_data"));
-            oAuthContext.SetParameters(StringUtil2.wO(configuration, "param:*"));
+            oAuthContext.SetParameters(StringUtil2.GetPrefixedValues(configuration, "param:*"));
             {
-                if (!StringUtil2.XO(configuration.CC("state")))
+                if (!StringUtil2.IsNullOrEmpty(configuration.CC("state")))
                 {
-                    oAuthContext.GetParameters().Q("state", configuration.CC("state"));
+                    oAuthContext.GetParameters().Put("state", configuration.CC("state"));
                 }
             }
             oAuthContext.SetAuthorizeUrl(configuration.CC("authorize_url"));
@@ -877,20 +877,20 @@ namespace RssDataProvider
 
             oAuthContext.SetLogFile(configuration.CC("logfile"));
             oAuthContext.SetVerbosity(configuration.CC("verbosity"));
-            oAuthContext.SetHideRequestFromLogFile(StringUtil2.CQ(configuration.CC("hiderequestfromlogfile"), false));
+            oAuthContext.SetHideRequestFromLogFile(StringUtil2.ToBoolean(configuration.CC("hiderequestfromlogfile"), false));
 
-            oAuthContext.SetUseJwt(StringUtil2.CQ(configuration.CC("oauth_use_jwt"), false));
+            oAuthContext.SetUseJwt(StringUtil2.ToBoolean(configuration.CC("oauth_use_jwt"), false));
             oAuthContext.SetJwtIssuer(configuration.CC("jwt_issuer"));
             oAuthContext.SetJwtSubject(configuration.CC("jwt_subject"));
             oAuthContext.SetJwtAudience(configuration.CC("jwt_audience"));
             oAuthContext.SetJwtScope(configuration.CC("jwt_scope"));
             oAuthContext.SetJwtSignatureAlgorithm(configuration.CC("jwt_signature_algorithm"));
 
-            oAuthContext.SetJwtCertStoreType(StringUtil2.Cv(configuration.CC("jwt_cert_store_type"), 0));
+            oAuthContext.SetJwtCertStoreType(StringUtil2.ToInt(configuration.CC("jwt_cert_store_type"), 0));
             oAuthContext.SetJwtCertStore(configuration.CC("jwt_cert_store"));
             oAuthContext.SetJwtCertStorePassword(configuration.CC("jwt_cert_store_password"));
             oAuthContext.SetJwtCertSubject(configuration.CC("jwt_cert_subject"));
-            oAuthContext.SetJwtValidityTime(StringUtil2.Cv(configuration.CC("jwt_validity_time"), 3600));
+            oAuthContext.SetJwtValidityTime(StringUtil2.ToInt(configuration.CC("jwt_validity_time"), 3600));
 
             oAuthContext.SetSslCert(configuration.CC("SSLCert"));
 
@@ -959,30 +959,30 @@ namespace RssDataProvider
         {
             this.translations = new TypeMap<string, string>();
             {
-                this.translations.b("Timeout. Please try again.", "タイムアウトしました。再度試してください。");
-                this.translations.b("The verifier property must be set before calling this method.", "このメソッドを呼び出す前にVerifierプロパティを設定する必要があります。");
-                this.translations.b("Unknown signature method.", "不明な署名方法。");
-                this.translations.b("Cryptographic packages not available, unable to compute HMAC.", "暗号パッケージは利用不可能です。HMACを計算できません。。");
-                this.translations.b("oauth signature must be specified.", "oauth_signatureを指定する必要があります。");
-                this.translations.b("Unable to set the oauth signature.", "oauth_signatureを設定できません。");
-                this.translations.b("No access token URL specified.", "アクセストークンURLは指定されていません。");
-                this.translations.b("No client Id specified in ClientId property.", "ClientIdプロパティにクライアントIDは指定されていません。");
-                this.translations.b("No client secret specified in ClientSecret property.", "ClientSecretプロパティにクライアントコードは指定されていません。");
-                this.translations.b("Invalid authorization grant type.", "無効な承認許可タイプ。");
-                this.translations.b("RefreshToken is required to refresh the access token.", "アクセストークンを更新するにはRefreshTokenが必要です。");
-                this.translations.b("No request token URL specified.", "リクエストトークンURLは指定されていません。");
-                this.translations.b("No authorization URL specified.", "承認URLは指定されていません。");
-                this.translations.b("No token specified in Token property.", "Tokenプロパティにトークンは指定されていません。");
-                this.translations.b("Invalid URL.", "無効なURL。");
-                this.translations.b("Invalid CallbackURL '{0}'. Protocol scheme must be specified.", "無効なCallbackURL '{0}'。プロトコルスキームを指定する必要があります。");
-                this.translations.b("Unknown JWT signature algorithm.", "不明なJWT署名アルゴリズム。");
-                this.translations.b("The OAuth JWT Issuer, OAuth JWT Scope, OAuth JWT Audience properties must be specified.", "OAuth JWT Issuer、OAuth JWT Scope、OAuth JWT Audienceプロパティを指定する必要があります。");
-                this.translations.b("The OAuth JWT Store Path, OAuth JWT Store Password, OAuth JWT Scope properties must be specified.", "OAuth JWT Store Path、OAuth JWT Store Password、OAuth JWT Scopeプロパティを指定する必要があります。");
+                this.translations.Put("Timeout. Please try again.", "タイムアウトしました。再度試してください。");
+                this.translations.Put("The verifier property must be set before calling this method.", "このメソッドを呼び出す前にVerifierプロパティを設定する必要があります。");
+                this.translations.Put("Unknown signature method.", "不明な署名方法。");
+                this.translations.Put("Cryptographic packages not available, unable to compute HMAC.", "暗号パッケージは利用不可能です。HMACを計算できません。。");
+                this.translations.Put("oauth signature must be specified.", "oauth_signatureを指定する必要があります。");
+                this.translations.Put("Unable to set the oauth signature.", "oauth_signatureを設定できません。");
+                this.translations.Put("No access token URL specified.", "アクセストークンURLは指定されていません。");
+                this.translations.Put("No client Id specified in ClientId property.", "ClientIdプロパティにクライアントIDは指定されていません。");
+                this.translations.Put("No client secret specified in ClientSecret property.", "ClientSecretプロパティにクライアントコードは指定されていません。");
+                this.translations.Put("Invalid authorization grant type.", "無効な承認許可タイプ。");
+                this.translations.Put("RefreshToken is required to refresh the access token.", "アクセストークンを更新するにはRefreshTokenが必要です。");
+                this.translations.Put("No request token URL specified.", "リクエストトークンURLは指定されていません。");
+                this.translations.Put("No authorization URL specified.", "承認URLは指定されていません。");
+                this.translations.Put("No token specified in Token property.", "Tokenプロパティにトークンは指定されていません。");
+                this.translations.Put("Invalid URL.", "無効なURL。");
+                this.translations.Put("Invalid CallbackURL '{0}'. Protocol scheme must be specified.", "無効なCallbackURL '{0}'。プロトコルスキームを指定する必要があります。");
+                this.translations.Put("Unknown JWT signature algorithm.", "不明なJWT署名アルゴリズム。");
+                this.translations.Put("The OAuth JWT Issuer, OAuth JWT Scope, OAuth JWT Audience properties must be specified.", "OAuth JWT Issuer、OAuth JWT Scope、OAuth JWT Audienceプロパティを指定する必要があります。");
+                this.translations.Put("The OAuth JWT Store Path, OAuth JWT Store Password, OAuth JWT Scope properties must be specified.", "OAuth JWT Store Path、OAuth JWT Store Password、OAuth JWT Scopeプロパティを指定する必要があります。");
 
-                this.translations.b("Invalid URL.", "無効なURL。");
-                this.translations.b("The RSA-SHA1 oauth signature must be specified.", "RSA-SHA1 oauth_signatureを指定する必要があります。");
-                this.translations.b("Unable to set the oauth signature.", "OAuth署名を設定できません。");
-                this.translations.b("No AuthorizationCode specified.", "No AuthorizationCode specified.");
+                this.translations.Put("Invalid URL.", "無効なURL。");
+                this.translations.Put("The RSA-SHA1 oauth signature must be specified.", "RSA-SHA1 oauth_signatureを指定する必要があります。");
+                this.translations.Put("Unable to set the oauth signature.", "OAuth署名を設定できません。");
+                this.translations.Put("No AuthorizationCode specified.", "No AuthorizationCode specified.");
             }
         }
 
@@ -992,8 +992,8 @@ namespace RssDataProvider
             bool cond1 = language.Equals(ExceptionFactory.arz);
             if (cond1)
             {
-                string sVal = this.translations.h(message);
-                cond1 = StringUtil2.XO(sVal);
+                string sVal = this.translations.Get(message);
+                cond1 = StringUtil2.IsNullOrEmpty(sVal);
                 if (!cond1)
                 {
                     text = sVal;

@@ -58,24 +58,24 @@ namespace RssDataProvider {
 
         public static string BuildKey(string url, string account, string contentCacheKey, string authContentCacheKey) {
             JsonBuilder builder = new JsonBuilder();
-            builder.Be("U>");
+            builder.Append("U>");
 
             // Throws UriFormatException on a malformed or relative URL, and ArgumentNullException
             // on null.
             System.Uri uri = new System.Uri(url);
-            builder.Be(uri.Scheme).Be("://").Be(uri.Host).Be(":").Be(uri.Port);
+            builder.Append(uri.Scheme).Append("://").Append(uri.Host).Append(":").Append(uri.Port);
             if (account != null && account.Length > 0) {
-                builder.Be("&A>").Be(account);
+                builder.Append("&A>").Append(account);
             }
 
             if (contentCacheKey != null && contentCacheKey.Length > 0) {
                 // Cache keys enter only as their string hash codes, so two distinct keys with
                 // equal hashes map to the same pool.
-                builder.Be("&C>").Be((contentCacheKey.GetHashCode() + "").ToString());
+                builder.Append("&C>").Append((contentCacheKey.GetHashCode() + "").ToString());
             }
 
             if (authContentCacheKey != null && authContentCacheKey.Length > 0) {
-                builder.Be("&CS>").Be(authContentCacheKey.GetHashCode());
+                builder.Append("&CS>").Append(authContentCacheKey.GetHashCode());
             }
 
             return builder.ToString();
@@ -106,7 +106,7 @@ namespace RssDataProvider {
 
             // Null means the pool was at its limit and no connection came back within the wait.
             if (connection != null) {
-                connection.s();
+                connection.MarkInUse();
             }
 
             return connection;
@@ -119,9 +119,9 @@ namespace RssDataProvider {
         /// </summary>
         /// <param name="connection"></param>
         public void Release(PooledConnection connection) {
-            string key = connection.T();
+            string key = connection.GetKey();
             if (key == null || key.Length == 0) {
-                connection.o(); // don't put it in the pool -- just close it
+                connection.Close(); // don't put it in the pool -- just close it
             } else {
                 ConnectionPool pool = GetPool(key);
                 pool.ReturnConnection(connection);
@@ -133,9 +133,9 @@ namespace RssDataProvider {
         /// than queued for reuse.
         /// </summary>
         public void Return(PooledConnection connection) {
-            string key = connection.T();
+            string key = connection.GetKey();
             if (key == null || key.Length == 0) {
-                connection.o();
+                connection.Close();
                 return;
             }
 
@@ -150,10 +150,10 @@ namespace RssDataProvider {
             // two pools for it.
             lock (this.poolLock) {
                 if (pools.ContainsKey(key)) {
-                    pool = pools.h(key);
+                    pool = pools.Get(key);
                 } else {
                     pool = new ConnectionPool(key, maxIdleTime, maxPoolSize);
-                    pools.b(key, pool);
+                    pools.Put(key, pool);
                 }
             }
 
@@ -294,7 +294,7 @@ namespace RssDataProvider {
             // A polled connection that f() reports unusable is closed here, which frees a slot in
             // openCount so a replacement can be created below.
             if (connection != null) {
-                if (!connection.f()) {
+                if (!connection.IsOpen()) {
                     Close(connection);
                     connection = null;
                 }
@@ -350,7 +350,7 @@ namespace RssDataProvider {
                         if (connection != null) {
                             // A connection is kept only if its expiry u() is not yet behind the
                             // current time L() and f() still reports it usable.
-                            if (connection.u() < ArrayUtil.L() || !connection.f()) {
+                            if (connection.GetExpiry() < ArrayUtil.NowMillis() || !connection.IsOpen()) {
                                 Close(connection);
                             } else {
                                 // False leaves the expiry untouched: PutBack then sets it to -1
@@ -369,18 +369,18 @@ namespace RssDataProvider {
             // Puts back a connection to the queue; the connection gets closed
             // instead if it is no longer usable or cannot be reused.
 
-            string url = connection.r();
+            string url = connection.GetUrl();
             // Returning after use renews the idle deadline, for example now + 180000 ms with the
             // registry default; renewExpiry false yields -1.
-            long expiry = renewExpiry ? ArrayUtil.L() + maxIdleTime : -1;
+            long expiry = renewExpiry ? ArrayUtil.NowMillis() + maxIdleTime : -1;
 
-            if (!connection.f()) {
+            if (!connection.IsOpen()) {
                 Close(connection);
                 return;
             }
 
             // reset keep alive time
-            connection.o(expiry);
+            connection.MarkIdle(expiry);
 
             // make sure the underlying connection is reusable and if not
             // disconnect it.
@@ -410,7 +410,7 @@ namespace RssDataProvider {
             // Enqueue, counter increment and semaphore release happen under one lock so a poller
             // that wins the semaphore always finds an item to dequeue.
             lock (queueLock = this.queue) {
-                connection.i(url);
+                connection.SetUrl(url);
                 queue.Enqueue(connection);
                 System.Threading.Interlocked.Increment(ref this.queuedCount);
                 // The semaphore's maximum equals maxConnections; releasing beyond it throws
@@ -426,11 +426,11 @@ namespace RssDataProvider {
 
             bool acquired = false;
             PooledConnection connection = null;
-            long deadline = timeout + ArrayUtil.L();
+            long deadline = timeout + ArrayUtil.NowMillis();
 
             // A timeout of zero or less loops until a permit arrives, waking every 20 ms; a
             // positive timeout gives up once the deadline passes, so the caller gets null.
-            while (timeout <= 0 || (timeout > 0 && deadline > ArrayUtil.L())) {
+            while (timeout <= 0 || (timeout > 0 && deadline > ArrayUtil.NowMillis())) {
                 try {
                     if (timeout <= 0) {
                         acquired = available.WaitOne(/*pollTimeOut=*/20);
@@ -462,7 +462,7 @@ namespace RssDataProvider {
         private void Close(PooledConnection connection) {
             // decrement the total reamining count
             System.Threading.Interlocked.Decrement(ref openCount);
-            connection.o();
+            connection.Close();
         }
 
         /// <summary>
@@ -499,21 +499,21 @@ namespace RssDataProvider {
 
         public ResponseParser(string contentType, HttpRequestOptions options) {
             // With no content type neither reader is set up, so Parse returns null for every body.
-            if (!JsonText.XO(contentType)) {
-                string[] parts = JsonText.tO(contentType, true, ";");
+            if (!JsonText.IsNullOrEmpty(contentType)) {
+                string[] parts = JsonText.Split(contentType, true, ";");
                 string value = null;
                 for (int i = 0; i < parts.Length; i++) {
                     // For "application/json; charset=iso-8859-1" the charset becomes "iso-8859-1";
                     // without one it stays "utf-8".
                     if (parts[i].StartsWith("charset")) {
-                        string[] pair = JsonText.tO(parts[i], true, "=");
+                        string[] pair = JsonText.Split(parts[i], true, "=");
                         if (pair.Length == 2) {
                             value = pair[1];
                         }
                     }
                 }
 
-                if (!JsonText.XO(value)) {
+                if (!JsonText.IsNullOrEmpty(value)) {
                     this.charset = value;
                 }
 
@@ -546,7 +546,7 @@ namespace RssDataProvider {
         /// </summary>
         public ErrorResult Parse(byte[] data, int offset, int length) {
             try {
-                string text = JsonText.v(data, offset, length, this.charset);
+                string text = JsonText.GetString(data, offset, length, this.charset);
                 if (this.jsonNavigator != null) {
                     this.jsonNavigator.B(text);
                 } else if (this.xmlReader != null) {
@@ -597,12 +597,12 @@ namespace RssDataProvider {
             ErrorResult match = null;
             // The first configured response whose path exists and whose value equals, or with
             // "CONTAINS" contains, the expected text wins; later entries are not checked.
-            for (int i = 0; i < Responses.E(); i++) {
-                ErrorResult response = Responses.M(i);
+            for (int i = 0; i < Responses.Size(); i++) {
+                ErrorResult response = Responses.Get(i);
                 if (this.jsonNavigator.v(response.D())) {
                     this.jsonNavigator.N(response.D());
-                    string value = JsonText.HO(this.jsonNavigator.p(), true);
-                    if (JsonText.CG(response.f(), "CONTAINS")) {
+                    string value = JsonText.Trim(this.jsonNavigator.p(), true);
+                    if (JsonText.EqualsIgnoreCase(response.f(), "CONTAINS")) {
                         if (value.Contains(response.V())) {
                             match = response;
                             break;
@@ -617,39 +617,39 @@ namespace RssDataProvider {
             }
             // Every primary name found is prefixed to the message, so with several matches the
             // last one found ends up first and also becomes errorCode.
-            for (int i = 0; i < PrimaryNames.E(); i++) {
-                string path = PrimaryNames.M(i);
+            for (int i = 0; i < PrimaryNames.Size(); i++) {
+                string path = PrimaryNames.Get(i);
                 if (this.jsonNavigator.v(path)) {
                     this.jsonNavigator.N(path);
                     // A node type of 5 is treated as having no value, so it adds nothing to the
                     // message or code.
-                    string value = this.jsonNavigator.t() == 5 ? null : JsonText.HO(this.jsonNavigator.p(), true);
-                    if (!JsonText.XO(value)) {
-                        if (this.message.s() > 0) {
-                            this.message.Jd(0, "[" + value + "] ");
+                    string value = this.jsonNavigator.t() == 5 ? null : JsonText.Trim(this.jsonNavigator.p(), true);
+                    if (!JsonText.IsNullOrEmpty(value)) {
+                        if (this.message.Length() > 0) {
+                            this.message.Insert(0, "[" + value + "] ");
                         } else {
-                            this.message.Be("[" + value + "] ");
+                            this.message.Append("[" + value + "] ");
                         }
 
                         errorCode = value;
                     }
                 }
             }
-            for (int i = 0; i < SecondaryNames.E(); i++) {
-                string path = SecondaryNames.M(i);
+            for (int i = 0; i < SecondaryNames.Size(); i++) {
+                string path = SecondaryNames.Get(i);
                 if (this.jsonNavigator.v(path)) {
                     this.jsonNavigator.N(path);
-                    string value = JsonText.HO(this.jsonNavigator.p(), true);
+                    string value = JsonText.Trim(this.jsonNavigator.p(), true);
                     // When the node itself has no text, its children are searched: all text joined
                     // when joinAll is set, else only the first non-empty one.
-                    if (JsonText.XO(value)) {
+                    if (JsonText.IsNullOrEmpty(value)) {
                         value = joinAll ? CollectText(this.jsonNavigator) : FindFirstText(this.jsonNavigator);
                     }
 
                     // seenMessages stops the same text being appended twice when several paths
                     // resolve to it.
-                    if (!JsonText.XO(value) && !seenMessages.Contains(value)) {
-                        this.message.Be(value + (value.EndsWith(".") ? " " : ". "));
+                    if (!JsonText.IsNullOrEmpty(value) && !seenMessages.Contains(value)) {
+                        this.message.Append(value + (value.EndsWith(".") ? " " : ". "));
                         seenMessages.Add(value);
                     }
                 }
@@ -659,7 +659,7 @@ namespace RssDataProvider {
             // for a match.
             if (match != null) {
                 string code = errorCode;
-                if (JsonText.XO(code)) {
+                if (JsonText.IsNullOrEmpty(code)) {
                     code = match.V();
                 }
 
@@ -679,13 +679,13 @@ namespace RssDataProvider {
             for (int i = 0; i < navigator.R(); i++) {
                 // Child indexes in the path start at 1.
                 navigator.N(path + "/[" + (i + 1) + "]");
-                if (!JsonText.XO(navigator.p())) {
+                if (!JsonText.IsNullOrEmpty(navigator.p())) {
                     text = navigator.p();
                 } else {
                     text = FindFirstText(navigator);
                 }
 
-                if (!JsonText.XO(text)) {
+                if (!JsonText.IsNullOrEmpty(text)) {
                     break;
                 }
             }
@@ -700,10 +700,10 @@ namespace RssDataProvider {
             int count = navigator.R();
             for (int i = 0; i < count; i++) {
                 navigator.N(path + "/[" + (i + 1) + "]");
-                if (!JsonText.XO(navigator.p())) {
-                    builder.Be(navigator.p()).Be(" ");
+                if (!JsonText.IsNullOrEmpty(navigator.p())) {
+                    builder.Append(navigator.p()).Append(" ");
                 } else {
-                    builder.Be(CollectText(navigator));
+                    builder.Append(CollectText(navigator));
                 }
             }
 
@@ -713,12 +713,12 @@ namespace RssDataProvider {
 
         private ErrorResult EvaluateXml() {
             ErrorResult match = null;
-            for (int i = 0; i < Responses.E(); i++) {
-                ErrorResult response = Responses.M(i);
+            for (int i = 0; i < Responses.Size(); i++) {
+                ErrorResult response = Responses.Get(i);
                 if (this.xmlReader.HasFeature(response.D())) {
                     this.xmlReader.SetCurrentBaseUri(response.D());
-                    string value = JsonText.HO(this.xmlReader.GetValueText(), true);
-                    if (JsonText.CG(response.f(), "CONTAINS")) {
+                    string value = JsonText.Trim(this.xmlReader.GetValueText(), true);
+                    if (JsonText.EqualsIgnoreCase(response.f(), "CONTAINS")) {
                         if (value.Contains(response.V())) {
                             match = response;
                             break;
@@ -732,58 +732,58 @@ namespace RssDataProvider {
                 }
             }
 
-            for (int i = 0; i < PrimaryNames.E(); i++) {
-                string path = PrimaryNames.M(i);
+            for (int i = 0; i < PrimaryNames.Size(); i++) {
+                string path = PrimaryNames.Get(i);
                 string element = path;
                 string attribute = null;
                 // A path like "error@code" reads attribute "code" of element "error"; a trailing
                 // '@' leaves the whole path as the element.
                 if (path.IndexOf('@') > -1 && path.IndexOf('@') < path.Length - 1) {
-                    element = StringHelper.D(path, 0, path.IndexOf('@'));
-                    attribute = StringHelper.o(path, path.IndexOf('@') + 1);
+                    element = StringHelper.Substring(path, 0, path.IndexOf('@'));
+                    attribute = StringHelper.Substring(path, path.IndexOf('@') + 1);
                 }
 
                 if (this.xmlReader.HasFeature(element)) {
                     this.xmlReader.SetCurrentBaseUri(element);
                     string value = "";
                     if (attribute != null) {
-                        value = JsonText.XF(this.xmlReader.ResolveNamespace(attribute));
+                        value = JsonText.CheckNull(this.xmlReader.ResolveNamespace(attribute));
                     } else {
-                        value = JsonText.XF(this.xmlReader.GetValueText());
+                        value = JsonText.CheckNull(this.xmlReader.GetValueText());
                     }
 
-                    if (!JsonText.XO(value)) {
-                        if (this.message.s() > 0) {
-                            this.message.Jd(0, "[" + value + "] ");
+                    if (!JsonText.IsNullOrEmpty(value)) {
+                        if (this.message.Length() > 0) {
+                            this.message.Insert(0, "[" + value + "] ");
                         } else {
-                            this.message.Be("[" + value + "] ");
+                            this.message.Append("[" + value + "] ");
                         }
 
                         errorCode = value;
                     }
                 }
             }
-            for (int i = 0; i < SecondaryNames.E(); i++) {
-                string path = SecondaryNames.M(i);
+            for (int i = 0; i < SecondaryNames.Size(); i++) {
+                string path = SecondaryNames.Get(i);
                 if (this.xmlReader.HasFeature(path)) {
                     string element = path;
                     string attribute = null;
                     if (path.IndexOf('@') > -1 && path.IndexOf('@') < path.Length - 1) {
-                        element = StringHelper.D(path, 0, path.IndexOf('@'));
-                        attribute = StringHelper.o(path, path.IndexOf('@') + 1);
+                        element = StringHelper.Substring(path, 0, path.IndexOf('@'));
+                        attribute = StringHelper.Substring(path, path.IndexOf('@') + 1);
                     }
 
                     if (this.xmlReader.HasFeature(element)) {
                         this.xmlReader.SetCurrentBaseUri(element);
                         string value = "";
                         if (attribute != null) {
-                            value = JsonText.XF(this.xmlReader.ResolveNamespace(attribute));
+                            value = JsonText.CheckNull(this.xmlReader.ResolveNamespace(attribute));
                         } else {
-                            value = JsonText.XF(this.xmlReader.GetValueText());
+                            value = JsonText.CheckNull(this.xmlReader.GetValueText());
                         }
 
-                        if (!JsonText.XO(value) && !seenMessages.Contains(value)) {
-                            this.message.Be(value + (value.EndsWith(".") ? " " : ". "));
+                        if (!JsonText.IsNullOrEmpty(value) && !seenMessages.Contains(value)) {
+                            this.message.Append(value + (value.EndsWith(".") ? " " : ". "));
                             seenMessages.Add(value);
                         }
                     }
