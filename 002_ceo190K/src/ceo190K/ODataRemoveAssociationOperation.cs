@@ -1,7 +1,7 @@
 namespace ceo190K {
 	using System;
 	using EvdeFen.Sql;
-	internal class Vjd : ODataRequestBuilder, IOperation, IItemSink {
+	internal class ODataRemoveAssociationOperation : ODataRequestBuilder, IOperation, IItemSink {
 		public void R(OperationContext context) {
 			this.L(context);
 			this.A(context);
