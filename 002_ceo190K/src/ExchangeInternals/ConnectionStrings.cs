@@ -2,11 +2,11 @@ using System.Text;
 
 namespace ceo190K {
 	/// <summary>One key=value pair of a connection string: r is the key, E the value.</summary>
-	internal sealed class CC {
+	internal sealed class ConnectionStringPair {
 		public string r;
 		public string E;
 
-		public CC(string key, string value) {
+		public ConnectionStringPair(string key, string value) {
 			r = key;
 			E = value;
 		}
@@ -17,15 +17,15 @@ namespace ceo190K {
 	/// quoted with ' or ", a doubled quote inside standing for one; unquoted values are trimmed.
 	/// A part without '=' or without a key is skipped.
 	/// </summary>
-	internal sealed class CL {
+	internal sealed class ConnectionStringReader {
 		private readonly string text;
 		private int pos;
 
-		public CL(string text) {
+		public ConnectionStringReader(string text) {
 			this.text = text ?? "";
 		}
 
-		public CC K() {
+		public ConnectionStringPair K() {
 			while (pos < text.Length) {
 				int eq = text.IndexOf('=', pos);
 				int semi = text.IndexOf(';', pos);
@@ -41,7 +41,7 @@ namespace ceo190K {
 				pos = eq + 1;
 				string value = ReadValue();
 				if (key.Length > 0) {
-					return new CC(key, value);
+					return new ConnectionStringPair(key, value);
 				}
 			}
 			return null;

@@ -72,8 +72,8 @@ namespace System.Data.CData.Exchange {
 				// strings without the key skip parsing entirely.
 				if (!AL.fM(connectionString) && connectionString.IndexOf("OEMKey", StringComparison.CurrentCultureIgnoreCase) > -1)
 				{
-					CL cL = new CL(connectionString);
-					CC cC;
+					ConnectionStringReader cL = new ConnectionStringReader(connectionString);
+					ConnectionStringPair cC;
 					while ((cC = cL.K()) != null)
 					{
 						if (AL.tS("OEMKey", cC.r))

@@ -68,12 +68,12 @@ namespace System.Data.CData.Exchange {
                     string key = prop.ToLowerInvariant();
                     object value;
                     if (ShouldSerialize(key) && TryGetValue(key, out value)) {
-                        CL.Append(connectionString, key, value == null ? null : System.Convert.ToString(value, CultureInfo.InvariantCulture));
+                        ConnectionStringReader.Append(connectionString, key, value == null ? null : System.Convert.ToString(value, CultureInfo.InvariantCulture));
                     }
                 }
                 foreach (string key in undocumentedNames) {
                     if (UndocumentedProperties.ContainsKey(key)) {
-                        CL.Append(connectionString, key, UndocumentedProperties[key]);
+                        ConnectionStringReader.Append(connectionString, key, UndocumentedProperties[key]);
                     }
                 }
                 return connectionString.ToString();
@@ -83,11 +83,11 @@ namespace System.Data.CData.Exchange {
                     base.ConnectionString = value;
                     return;
                 }
-                CL reader = new CL(value);
+                ConnectionStringReader reader = new ConnectionStringReader(value);
                 System.Text.StringBuilder normalized = new System.Text.StringBuilder();
-                CC pair;
+                ConnectionStringPair pair;
                 while ((pair = reader.K()) != null) {
-                    CL.Append(normalized, pair.r, pair.E);
+                    ConnectionStringReader.Append(normalized, pair.r, pair.E);
                 }
                 base.ConnectionString = normalized.ToString();
             }
