@@ -247,8 +247,8 @@ namespace ceo190K {
 			return new ProcedureListing(GetProcedures(catalog, schema, procedure));
 		}
 
-		internal Oq ml(string catalog, string schema, string procedure) {
-			return new Oq(GetProcedureParameters(catalog, schema, procedure));
+		internal ProcedureParameterListing ml(string catalog, string schema, string procedure) {
+			return new ProcedureParameterListing(GetProcedureParameters(catalog, schema, procedure));
 		}
 
 		/// <summary>The indexes of the tables: the key column of each is its primary key.</summary>

@@ -209,8 +209,8 @@ namespace ceo190K {
 	}
 
 	/// <summary>Parameters of the data connection's stored procedures.</summary>
-	internal sealed class Oq : KListing<SpParameterInfo> {
-		public Oq(IEnumerable<SpParameterInfo> items) : base(items) { }
+	internal sealed class ProcedureParameterListing : KListing<SpParameterInfo> {
+		public ProcedureParameterListing(IEnumerable<SpParameterInfo> items) : base(items) { }
 
 		public SpParameterInfo x(int i) {
 			return items[i];

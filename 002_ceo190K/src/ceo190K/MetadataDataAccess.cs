@@ -1357,7 +1357,7 @@ namespace ceo190K {
 
 		private SimpleList<OperationItem> GetProcedureParameterRows(string catalog, string schema, string procedure, string parameterName)
 		{
-			Oq procedureParameters = this.dataConnection.ml(catalog, schema, procedure);
+			ProcedureParameterListing procedureParameters = this.dataConnection.ml(catalog, schema, procedure);
 			bool condition = !AL.WW(this.schemaPattern, null) || this.schemaPattern == null;
 			if (!condition)
 			{
