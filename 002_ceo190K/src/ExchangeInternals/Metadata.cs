@@ -281,7 +281,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>The queries the connections of the process ran (sys_querystats).</summary>
-	internal static class OE {
+	internal static class QueryStatLog {
 		private static readonly List<QueryStat> queries = new List<QueryStat>();
 		private static int lastId;
 

@@ -1409,7 +1409,7 @@ namespace ceo190K {
 		private SimpleList<OperationItem> GetQueryStatsRows(string connectionId, string id)
 		{
 			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
-			QueryStat[] stats = OE.r(connectionId, id);
+			QueryStat[] stats = QueryStatLog.r(connectionId, id);
 			foreach (QueryStat entry in stats)
 			{
 				rows.Add(ToQueryStatsRow(entry));
