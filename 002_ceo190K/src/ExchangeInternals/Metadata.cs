@@ -130,10 +130,10 @@ namespace ceo190K {
 	/// Items a listing of the data connection gives, which LIKE filters on their fields narrow (j
 	/// with kind 5); B counts them.
 	/// </summary>
-	internal abstract class KListing<T> {
+	internal abstract class ListingBase<T> {
 		protected readonly List<T> items;
 
-		protected KListing(IEnumerable<T> items) {
+		protected ListingBase(IEnumerable<T> items) {
 			this.items = new List<T>(items ?? new T[0]);
 		}
 
@@ -157,7 +157,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>Tables or views of the data connection.</summary>
-	internal sealed class TableListing : KListing<TableInfo> {
+	internal sealed class TableListing : ListingBase<TableInfo> {
 		public TableListing(IEnumerable<TableInfo> items) : base(items) { }
 
 		public TableInfo j(int i) {
@@ -179,7 +179,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>Indexes of the data connection.</summary>
-	internal sealed class IndexListing : KListing<IndexInfo> {
+	internal sealed class IndexListing : ListingBase<IndexInfo> {
 		public IndexListing(IEnumerable<IndexInfo> items) : base(items) { }
 
 		public IndexInfo u(int i) {
@@ -192,7 +192,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>Stored procedures of the data connection.</summary>
-	internal sealed class ProcedureListing : KListing<SpInfo> {
+	internal sealed class ProcedureListing : ListingBase<SpInfo> {
 		public ProcedureListing(IEnumerable<SpInfo> items) : base(items) { }
 
 		public SpInfo Q(int i) {
@@ -209,7 +209,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>Parameters of the data connection's stored procedures.</summary>
-	internal sealed class ProcedureParameterListing : KListing<SpParameterInfo> {
+	internal sealed class ProcedureParameterListing : ListingBase<SpParameterInfo> {
 		public ProcedureParameterListing(IEnumerable<SpParameterInfo> items) : base(items) { }
 
 		public SpParameterInfo x(int i) {

@@ -41,7 +41,7 @@ namespace ceo190K {
 	/// <summary>
 	/// The columns of one table, as the metadata gave them: A lists them, r finds one by name.
 	/// </summary>
-	internal class TableColumns : KListing<ColumnInfo>, IColumnListing<ColumnInfo> {
+	internal class TableColumns : ListingBase<ColumnInfo>, IColumnListing<ColumnInfo> {
 		public TableColumns() : base(null) { }
 
 		public TableColumns(ColumnInfo[] columns) : base(columns) { }
