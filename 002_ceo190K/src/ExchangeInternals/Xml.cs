@@ -288,7 +288,7 @@ namespace ceo190K {
 	/// "t:A/t:B[1]" addresses the second element of that name, "t:A/t:B@Key" an attribute.
 	/// With H(true) the fragment starts with an XML declaration.
 	/// </summary>
-	internal class gA {
+	internal class XmlPathBuilder {
 		private sealed class Node {
 			public string Name;
 			public string Text;

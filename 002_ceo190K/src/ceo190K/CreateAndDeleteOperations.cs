@@ -120,7 +120,7 @@ namespace ceo190K {
 		}
 
 		private string BuildFolderXml( string folderName ) {
-			gA xml = new gA();
+			XmlPathBuilder xml = new XmlPathBuilder();
 			xml.H( false );
 			string basePath = this.N( folderName );
 			for ( int index = 0; index < O.ni( "fieldname" ); index++ ) {
@@ -330,7 +330,7 @@ namespace ceo190K {
 		}
 
 		private string BuildItemXml( string folderName ) {
-			gA xml = new gA();
+			XmlPathBuilder xml = new XmlPathBuilder();
 			SimpleList < string > usedPaths = new SimpleList < string >();
 			xml.H( false );
 			string basePath = this.N( folderName );

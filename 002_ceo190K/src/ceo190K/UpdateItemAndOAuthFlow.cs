@@ -143,7 +143,7 @@ namespace ceo190K {
         /// targets the same field.
         /// </summary>
         private string BuildUpdates(string tableName) {
-            var changes = new gA();
+            var changes = new XmlPathBuilder();
             var setFields = new SimpleList<string>();
             var map = new TypedHashtable<string, string>();
             changes.H(false);

@@ -116,7 +116,7 @@ namespace ceo190K {
     /// position belong together.
     /// </summary>
     private string GenerateUpdateFields(string folderName) {
-      gA sb = new gA();
+      XmlPathBuilder sb = new XmlPathBuilder();
       sb.H(false);
       string updateTag = N(folderName);
 
