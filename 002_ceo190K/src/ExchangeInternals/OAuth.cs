@@ -16,7 +16,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>The OAuth client credentials of a connection.</summary>
-	internal static class ggK {
+	internal static class OAuthClientCredentials {
 		/// <summary>
 		/// Puts client_id and client_secret into the outputs: the connection's OAuthClientId and
 		/// OAuthClientSecret, else the given defaults; a default callback URL fills an empty one.

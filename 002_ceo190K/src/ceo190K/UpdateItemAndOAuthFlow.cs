@@ -618,8 +618,8 @@ namespace ceo190K {
             outputs.yh("OAuthAccessTokenUrl", m);
             outputs.yh("callbackurl", Q);
             outputs.yh("oauthversion", O);
-            ggK.z((IDataConnection)inputs.nn("connection"), outputs, d, c, w);
-            // The client id and secret are read back after ggK.z has filled them into the outputs.
+            OAuthClientCredentials.z((IDataConnection)inputs.nn("connection"), outputs, d, c, w);
+            // The client id and secret are read back after OAuthClientCredentials.z has filled them into the outputs.
             P = outputs.nX("client_id");
             j = outputs.nX("client_secret");
         }
