@@ -23,7 +23,7 @@ namespace ceo190K {
 		private bool inTransaction;
 		private int isolationLevel;
 		private Wj.Ge log;
-		private Ld schemaDefinition;
+		private ISchemaDefinitionSource schemaDefinition;
 		/// <summary>The information of the last result (such as the rows it affected), by name.</summary>
 		internal readonly Dictionary<string, object> LastResult = new Dictionary<string, object>();
 
@@ -65,7 +65,7 @@ namespace ceo190K {
 			}
 		}
 		/// <summary>Sets the schema definitions to read; null clears them.</summary>
-		internal void Y(Ld definitions) {
+		internal void Y(ISchemaDefinitionSource definitions) {
 			schemaDefinition = definitions;
 		}
 		/// <summary>The isolation level of the next transaction.</summary>

@@ -874,7 +874,7 @@ namespace System.Data.CData.Exchange
 #region Child Classes
 namespace ceo190K
 {
-	internal class SchemaDefinitionAdapter : Ld
+	internal class SchemaDefinitionAdapter : ISchemaDefinitionSource
 	{
 		private System.Data.CData.Exchange.ISchemaDefinition schemaDefinition;
 

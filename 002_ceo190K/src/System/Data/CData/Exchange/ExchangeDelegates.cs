@@ -21,7 +21,7 @@ namespace System.Data.CData.Exchange {
 
 namespace ceo190K {
 	/// <summary>The schema definitions a data connection reads: Uz lists the names, Ua gives one.</summary>
-	internal interface Ld {
+	internal interface ISchemaDefinitionSource {
 		SimpleList<string> Uz();
 		string Ua(string schemaName);
 	}
