@@ -46,7 +46,7 @@ namespace ceo190K {
 	/// The input descriptions shared by the operations of one kind of connection, put into their
 	/// info text.
 	/// </summary>
-	internal static class bY {
+	internal static class OperationInputInfo {
 		public static string E(string kind) {
 			return "<input name='" + kind + ":*' desc='The connection settings of the " + kind + " operations.' />";
 		}

@@ -146,7 +146,7 @@ namespace ceo190K
         {
             string a =
                 "<mirorel:info desc='Updates the specified Item on an Exchange Instance.'>" +
-                bY.E("ews") +
+                OperationInputInfo.E("ews") +
                 "<input name=server         desc='The URL to use for connecting to the Exchange server.' required=true />" +
                 "<input name=user           desc='The user to use for authenticating to the Exchange server.' required=false />" +
                 "<input name=password       desc='The password to use for authenticating to the Exchange server.' required=false />" +
