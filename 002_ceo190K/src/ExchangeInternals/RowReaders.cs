@@ -4,17 +4,17 @@ using System.Text;
 
 namespace ceo190K {
 	/// <summary>Takes each row a reader publishes (cy: the row stands as the context's current item and is published there).</summary>
-	internal interface Vs {
+	internal interface IRowSink {
 		void cy(OperationContext settings);
 	}
 
 	/// <summary>Takes the rows of a batch at once.</summary>
-	internal interface Vu {
+	internal interface IRowBatchSink {
 		void cF(SimpleList<OperationItem> rows);
 	}
 
 	/// <summary>The owner of a reader: takes its rows.</summary>
-	internal interface VA : Vs, Vu {
+	internal interface IRowReaderOwner : IRowSink, IRowBatchSink {
 	}
 
 	/// <summary>
@@ -34,7 +34,7 @@ namespace ceo190K {
 		protected internal OrderedNameMap aik = new OrderedNameMap();
 		protected internal ObjectList ail = new ObjectList();
 		protected internal bool aja = true;
-		protected internal VA owner = null;
+		protected internal IRowReaderOwner owner = null;
 		protected internal OrderedNameMap map = new OrderedNameMap();
 		protected internal SimpleList<string> repeats = new SimpleList<string>();
 		protected internal SimpleList<string> subRepeats = new SimpleList<string>();
@@ -58,7 +58,7 @@ namespace ceo190K {
 		}
 
 		public void f(int readMode) { mode = readMode; }
-		public void B(VA target) { owner = target; }
+		public void B(IRowReaderOwner target) { owner = target; }
 		public void Y(char pathSeparator) { separator = pathSeparator; }
 		/// <summary>Names for the repeat elements themselves (path to column), added to the map.</summary>
 		public void K(OrderedNameMap repeatNames) { Add(repeatNames); }
@@ -214,7 +214,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>Publishes the rows positionally (the values outside the rows, when given, added to each) to the owner, else to the context.</summary>
-		internal static void Publish(ObjectList rows, OrderedNameMap outside, OrderedNameMap aik, OperationContext settings, VA owner) {
+		internal static void Publish(ObjectList rows, OrderedNameMap outside, OrderedNameMap aik, OperationContext settings, IRowReaderOwner owner) {
 			foreach (object item in rows) {
 				ObjectList values = (ObjectList)item;
 				if (outside != null) {

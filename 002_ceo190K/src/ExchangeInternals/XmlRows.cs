@@ -20,7 +20,7 @@ namespace ceo190K {
 		private readonly OrderedNameMap aik = new OrderedNameMap();
 		private readonly ObjectList rows = new ObjectList();
 		private readonly OrderedNameMap outside = new OrderedNameMap();
-		private VA owner = null;
+		private IRowReaderOwner owner = null;
 		private bool documentValues = true;
 		private string path = "";
 		private string rowPath = null;
@@ -61,7 +61,7 @@ namespace ceo190K {
 			rows.Clear();
 		}
 
-		protected void Owner(VA target) { owner = target; }
+		protected void Owner(IRowReaderOwner target) { owner = target; }
 		protected void Nested(SimpleList<string> paths) {
 			foreach (string p in paths) {
 				subRepeats.Add(p.TrimEnd('/'));
@@ -145,7 +145,7 @@ namespace ceo190K {
 		/// <summary>Reading options of the stream reader (validation, whitespace) that the event reader does not need.</summary>
 		public void K(bool value) { }
 		public void I(bool value) { }
-		public void Z(VA target) { Owner(target); }
+		public void Z(IRowReaderOwner target) { Owner(target); }
 		public void S(OrderedNameMap collections) { cg(collections); }
 		public void G(SimpleList<string> nestedRepeats) { Nested(nestedRepeats); }
 		public void R(OrderedNameMap columns, SimpleList<string> repeatPaths, bool replace) { Replace(columns, repeatPaths); }

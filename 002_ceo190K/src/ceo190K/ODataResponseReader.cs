@@ -144,7 +144,7 @@ namespace ceo190K {
     /// chosen from the content type. The readers are set up so that entries, navigation
     /// collections, etags, ids, counts and next-page links become result rows.
     /// </summary>
-    internal partial class ODataResponseReader : ODataService, IResponseReader, Vs, VA, Vu {
+    internal partial class ODataResponseReader : ODataService, IResponseReader, IRowSink, IRowReaderOwner, IRowBatchSink {
         private string fullUrl;
         /// <summary>
         /// After the first failure this field is set and every later chunk is ignored. The failure
@@ -467,7 +467,7 @@ namespace ceo190K {
                 this.pagingReader.f(Vm.ahk);
                 this.pagingReader.Y(!AL.fM(CollectionFormat) ? CollectionFormat : "json");
                 this.pagingReader.L(false);
-                this.pagingReader.B((VA)this);
+                this.pagingReader.B((IRowReaderOwner)this);
                 // This branch runs only when NavigationProperty is set, and this check needs it
                 // unset, so the inner branch is never taken as written.
                 if (AL.fM(this.NavigationProperty)) {
