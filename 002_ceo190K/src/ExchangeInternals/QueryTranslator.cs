@@ -10,7 +10,7 @@ namespace ceo190K {
 		internal enum CountMode { calcNone, calcRows, calcSelevAndRows }
 
 		/// <summary>What became of one criteria: turned into a filter (eval), taken otherwise (handled), or left for the engine (skipsql).</summary>
-		internal enum ex { eval, handled, skipsql }
+		internal enum CriteriaOutcome { eval, handled, skipsql }
 	}
 
 	/// <summary>

@@ -798,7 +798,7 @@ namespace ceo190K
                 this.keyLookup.CountKeyColumns(this.C.A());
             }
 
-            ODataQueryTranslator.ex outcome = ODataQueryTranslator.ex.eval;
+            ODataQueryTranslator.CriteriaOutcome outcome = ODataQueryTranslator.CriteriaOutcome.eval;
             if (statement.GetCriteria() != null)
             {
                 if (this.odataVersion >= 4 && !AL.fM(this.i))
@@ -810,7 +810,7 @@ namespace ceo190K
             }
 
             bool pushedDown;
-            if (outcome == ex.skipsql || (!this.filterPushedDown))
+            if (outcome == CriteriaOutcome.skipsql || (!this.filterPushedDown))
             {
                 pushedDown = false;
             }
@@ -828,14 +828,14 @@ namespace ceo190K
         /// dropped (skipsql). Any dropped part clears filterPushedDown, so the caller knows that
         /// rows from the service still have to be filtered locally.
         /// </summary>
-        protected internal virtual ODataQueryTranslator.ex V(TextBuilder filter, TextBuilder rawFilter, SqlExpression expression, bool forExpand, TypedHashtable<string, string> aliases)
+        protected internal virtual ODataQueryTranslator.CriteriaOutcome V(TextBuilder filter, TextBuilder rawFilter, SqlExpression expression, bool forExpand, TypedHashtable<string, string> aliases)
         {
-            ODataQueryTranslator.ex result = ex.eval;
+            ODataQueryTranslator.CriteriaOutcome result = CriteriaOutcome.eval;
             if (expression is SqlCondition)
             {
                 SqlCondition condition = (SqlCondition)expression;
                 TextBuilder left = new TextBuilder();
-                ODataQueryTranslator.ex leftResult = this.V(left, rawFilter, condition.GetLeft(), forExpand, aliases);
+                ODataQueryTranslator.CriteriaOutcome leftResult = this.V(left, rawFilter, condition.GetLeft(), forExpand, aliases);
                 SqlLogicalOperator logicOp = condition.GetLogicOp();
                 string separator = "";
                 // The separator is only needed once the left side produced text. When the left
@@ -853,9 +853,9 @@ namespace ceo190K
                 }
 
                 TextBuilder right = new TextBuilder();
-                ODataQueryTranslator.ex rightResult = this.V(right, rawFilter, condition.GetRight(), forExpand, aliases);
+                ODataQueryTranslator.CriteriaOutcome rightResult = this.V(right, rawFilter, condition.GetRight(), forExpand, aliases);
                 TextBuilder combined = new TextBuilder();
-                if (leftResult != ex.skipsql && left.T() > 0)
+                if (leftResult != CriteriaOutcome.skipsql && left.T() > 0)
                 {
                     // Every piece is capped below 1000 characters. Text that would reach the cap
                     // is dropped and marked as not pushed down, rather than sent as an overlong
@@ -866,12 +866,12 @@ namespace ceo190K
                     }
                     else
                     {
-                        leftResult = ex.skipsql;
+                        leftResult = CriteriaOutcome.skipsql;
                         this.filterPushedDown = false;
                     }
                 }
 
-                if (rightResult != ex.skipsql && right.T() > 0)
+                if (rightResult != CriteriaOutcome.skipsql && right.T() > 0)
                 {
                     if (combined.T() + right.T() < 1000)
                     {
@@ -884,7 +884,7 @@ namespace ceo190K
                     }
                     else
                     {
-                        rightResult = ex.skipsql;
+                        rightResult = CriteriaOutcome.skipsql;
                         this.filterPushedDown = false;
                     }
                 }
@@ -892,12 +892,12 @@ namespace ceo190K
                 // Under OR, dropping one side would narrow the result and lose rows. So if either
                 // side was skipped, the whole OR is discarded, and the local filter then sees
                 // every row.
-                if ((leftResult == ex.skipsql || rightResult == ex.skipsql) && logicOp == SqlLogicalOperator.Or)
+                if ((leftResult == CriteriaOutcome.skipsql || rightResult == CriteriaOutcome.skipsql) && logicOp == SqlLogicalOperator.Or)
                 {
                     combined.E(0);
                 }
 
-                if ((leftResult == ex.skipsql || rightResult == ex.skipsql) && logicOp == SqlLogicalOperator.And)
+                if ((leftResult == CriteriaOutcome.skipsql || rightResult == CriteriaOutcome.skipsql) && logicOp == SqlLogicalOperator.And)
                 {
                     if (filter.N("not ") == filter.T() - 4)
                     {
@@ -915,7 +915,7 @@ namespace ceo190K
                 }
                 else
                 {
-                    result = ex.skipsql;
+                    result = CriteriaOutcome.skipsql;
                     this.filterPushedDown = false;
                 }
             }
@@ -927,7 +927,7 @@ namespace ceo190K
                 result = this.V(filter, rawFilter, ((SqlConditionNot)expression).GetCondition(), forExpand, aliases);
                 // The 4 characters removed are exactly "not ", which was appended above. Removing
                 // them keeps a skipped inner condition from leaving a dangling "not ".
-                if (result == ex.skipsql)
+                if (result == CriteriaOutcome.skipsql)
                 {
                     filter.C(filter.T() - 4, filter.T());
                 }
@@ -947,7 +947,7 @@ namespace ceo190K
                 }
                 else
                 {
-                    result = ex.skipsql;
+                    result = CriteriaOutcome.skipsql;
                 }
             }
             else if (expression is SqlCriteria)
@@ -973,7 +973,7 @@ namespace ceo190K
                         }
                         else
                         {
-                            result = ex.skipsql;
+                            result = CriteriaOutcome.skipsql;
                         }
                     }
 
@@ -993,7 +993,7 @@ namespace ceo190K
                         }
                         else
                         {
-                            result = ex.skipsql;
+                            result = CriteriaOutcome.skipsql;
                         }
                     }
                     else if (criteria.GetRight() is SqlExpressionList)
@@ -1002,7 +1002,7 @@ namespace ceo190K
                     }
                     else if (criteria.GetRight() is SqlSubQueryExpression)
                     {
-                        result = ex.skipsql;
+                        result = CriteriaOutcome.skipsql;
                     }
                 }
                 catch (OperationException error)
@@ -1012,7 +1012,7 @@ namespace ceo190K
                     this.keyLookup.KeyValues = null;
                     if (error.S().Equals("SQL Exception"))
                     {
-                        result = ex.skipsql;
+                        result = CriteriaOutcome.skipsql;
                     }
                     else
                     {
@@ -1055,7 +1055,7 @@ namespace ceo190K
 
                 if (!filterable)
                 {
-                    result = ex.skipsql;
+                    result = CriteriaOutcome.skipsql;
                 }
                 else if (criteria.GetOperator() == ComparisonType.IN || criteria.GetOperator() == ComparisonType.NOT_IN)
                 {
@@ -1063,12 +1063,12 @@ namespace ceo190K
                     // skipped.
                     if (rightOperand.l == null || rightOperand.l.f() == 0)
                     {
-                        result = ex.skipsql;
+                        result = CriteriaOutcome.skipsql;
                     }
                 }
                 else if (rightOperand.l != null && rightOperand.l.f() > 0)
                 {
-                    result = ex.skipsql;
+                    result = CriteriaOutcome.skipsql;
                 }
                 else if (!forExpand && criteria.GetOperator() == ComparisonType.EQUAL && ((leftOperand.D == QueryHelpers.OperandKind.KEYWORD_TABLE && AL.tS("EvdeFen.Filter", leftOperand.C) && rightOperand.D == QueryHelpers.OperandKind.STRING_CONSTANT) || (rightOperand.D == QueryHelpers.OperandKind.KEYWORD_TABLE && AL.tS("EvdeFen.Filter", rightOperand.C) && leftOperand.D == QueryHelpers.OperandKind.STRING_CONSTANT)))
                 {
@@ -1093,7 +1093,7 @@ namespace ceo190K
                 }
                 else if (leftOperand.D == QueryHelpers.OperandKind.KEYWORD_TABLE || rightOperand.D == QueryHelpers.OperandKind.KEYWORD_TABLE)
                 {
-                    result = ex.handled;
+                    result = CriteriaOutcome.handled;
                 }
 
                 string op = "eq";
@@ -1102,11 +1102,11 @@ namespace ceo190K
                 op = this.W(criteria, rightOperand.C);
                 if (op.Equals("skipcriteria"))
                 {
-                    result = ex.skipsql;
+                    result = CriteriaOutcome.skipsql;
                 }
                 else if (this.customFilterColumns != null && (((criteria.GetLeft() is SqlGeneralColumn) && this.customFilterColumns.Contains(((SqlGeneralColumn)criteria.GetLeft()).GetColumnName().ToLower())) || ((criteria.GetRight() is SqlGeneralColumn) && this.customFilterColumns.Contains(((SqlGeneralColumn)criteria.GetRight()).GetColumnName().ToLower()))))
                 {
-                    result = (this.tO(criteria.GetLeft(), criteria.GetOperator(), criteria.GetRight()) ? ex.handled : ex.skipsql);
+                    result = (this.tO(criteria.GetLeft(), criteria.GetOperator(), criteria.GetRight()) ? CriteriaOutcome.handled : CriteriaOutcome.skipsql);
                 }
 
                 bool hasNavigation = !AL.fM(this.i);
@@ -1135,12 +1135,12 @@ namespace ceo190K
                             }
                             else
                             {
-                                result = ex.skipsql;
+                                result = CriteriaOutcome.skipsql;
                             }
                         }
                         else if (isBaseColumn && !hasNavigation)
                         {
-                            result = ODataQueryTranslator.ex.handled;
+                            result = ODataQueryTranslator.CriteriaOutcome.handled;
                         }
                     }
 
@@ -1160,7 +1160,7 @@ namespace ceo190K
                             }
                             else
                             {
-                                result = ex.skipsql;
+                                result = CriteriaOutcome.skipsql;
                             }
                         }
                         else if (isBaseColumn && !hasNavigation)
@@ -1174,10 +1174,10 @@ namespace ceo190K
                 // not repeated in the main filter.
                 if (forExpand && usesNavigation)
                 {
-                    result = ex.handled;
+                    result = CriteriaOutcome.handled;
                 }
 
-                if (result == ex.eval)
+                if (result == CriteriaOutcome.eval)
                 {
                     string dataType = ResolveOperandType(leftOperand, rightOperand);
                     string enumType = "";
@@ -1264,7 +1264,7 @@ namespace ceo190K
                             // rejected with an error when dfg is set.
                             if (dataType.IndexOf("Edm.") == -1 && AL.fM(enumType))
                             {
-                                result = ex.skipsql;
+                                result = CriteriaOutcome.skipsql;
                                 if (this.dfg)
                                 {
                                     throw new OperationException("500", "Unable to support filtering on collections of complex types.");
@@ -1340,7 +1340,7 @@ namespace ceo190K
                             }
                             else
                             {
-                                result = ex.skipsql;
+                                result = CriteriaOutcome.skipsql;
                                 this.filterPushedDown = false;
                             }
                         }
@@ -1397,7 +1397,7 @@ namespace ceo190K
 
             // Every skip, wherever it was set above, also marks the filter as not fully pushed
             // down.
-            if (result == ex.skipsql)
+            if (result == CriteriaOutcome.skipsql)
             {
                 this.filterPushedDown = false;
             }
