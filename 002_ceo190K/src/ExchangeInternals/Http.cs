@@ -126,8 +126,8 @@ namespace ceo190K {
 						position += read;
 					}
 				}
-				if (listener is j) {
-					((j)listener).q(1);
+				if (listener is IResponseLevelEnd) {
+					((IResponseLevelEnd)listener).q(1);
 				}
 			}
 		}

@@ -75,12 +75,12 @@ namespace ceo190K {
 	}
 
 	/// <summary>The end of a level of the response; level 1 ends a record.</summary>
-	internal interface j {
+	internal interface IResponseLevelEnd {
 		void q(int index);
 	}
 
 	/// <summary>Takes decoded characters (from CharsetDecoder).</summary>
-	internal interface bL {
+	internal interface ICharSink {
 		void s(char[] buffer, int start, int length);
 	}
 
@@ -104,9 +104,9 @@ namespace ceo190K {
 	/// <summary>Decodes bytes of a charset into characters and hands them on (m), keeping a split character for the next chunk.</summary>
 	internal class CharsetDecoder {
 		private readonly Decoder decoder;
-		private readonly bL sink;
+		private readonly ICharSink sink;
 
-		public CharsetDecoder(string charset, bL sink) {
+		public CharsetDecoder(string charset, ICharSink sink) {
 			Encoding encoding;
 			try {
 				encoding = Encoding.GetEncoding(AL.fM(charset) ? "utf-8" : charset.Trim('"'));

@@ -210,7 +210,7 @@ namespace ceo190K {
 }
 
 namespace ceo190K {
-  internal class ResponseStreamHandler : IResponseEvents, j, bL {
+  internal class ResponseStreamHandler : IResponseEvents, IResponseLevelEnd, ICharSink {
     IResponseReader reader = null;
     HttpExchange parser = null;
     string charset = "utf-8";

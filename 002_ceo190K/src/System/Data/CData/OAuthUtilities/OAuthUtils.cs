@@ -1168,7 +1168,7 @@ namespace System.Data.CData.OAuthUtilities {
 	/// <summary>
 	/// Receives the request's events and ignores every one of them.
 	/// </summary>
-	internal sealed class NullOAuthEventHandler : IResponseEvents, j {
+	internal sealed class NullOAuthEventHandler : IResponseEvents, IResponseLevelEnd {
 
 		public void l(int code, string text) {
 		}
