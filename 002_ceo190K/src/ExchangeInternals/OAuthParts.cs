@@ -13,7 +13,7 @@ namespace ceo190K {
 	/// the selected path, T its type (OBJECT, ARRAY, STRING, NUMBER, BOOLEAN, NULL), m its name and k
 	/// its value; G starts over.
 	/// </summary>
-	internal class t {
+	internal class JsonTree {
 		private object root;
 		private object node;
 		private string path = "";

@@ -20,7 +20,7 @@ namespace System.Data.CData.OAuthUtilities {
 		private string Token;
 		private string TokenSecret;
 		private string JwtAssertion;
-		private t JSObj;
+		private JsonTree JSObj;
 		private XmlEventReader XMLObjHandler;
 		private string Scope;
 		private byte[] StrPrivateKey;
@@ -72,7 +72,7 @@ namespace System.Data.CData.OAuthUtilities {
 
 		//Constructors
 		public OAuthUtils(OperationContext aConnection) {
-			JSObj = new t();
+			JSObj = new JsonTree();
 			XMLObjHandler = new XmlEventReader();
 			if(aConnection != null) {
 				m_Config = aConnection.qJ();
