@@ -939,7 +939,7 @@ namespace ceo190K
                 if (this.dfi)
                 {
                     this.keyLookup.KeyValues = null;
-                    eM operand = this.ResolveFormulaOperand((SqlFormulaColumn)expression, aliases);
+                    TypedOperand operand = this.ResolveFormulaOperand((SqlFormulaColumn)expression, aliases);
                     if (!AL.fM(operand.C))
                     {
                         filter.lq(operand.C);
@@ -953,8 +953,8 @@ namespace ceo190K
             else if (expression is SqlCriteria)
             {
                 SqlCriteria criteria = (SqlCriteria)expression;
-                eM leftOperand = new eM();
-                eM rightOperand = new eM();
+                TypedOperand leftOperand = new TypedOperand();
+                TypedOperand rightOperand = new TypedOperand();
                 try
                 {
                     if (criteria.GetLeft() is SqlGeneralColumn)
@@ -963,7 +963,7 @@ namespace ceo190K
                     }
                     else if (criteria.GetLeft() is SqlValueExpression)
                     {
-                        leftOperand = (eM)QueryHelpers.Z((SqlValueExpression)criteria.GetLeft(), (ComparisonOperand)new eM());
+                        leftOperand = (TypedOperand)QueryHelpers.Z((SqlValueExpression)criteria.GetLeft(), (ComparisonOperand)new TypedOperand());
                     }
                     else if (criteria.GetLeft() is SqlFormulaColumn)
                     {
@@ -983,7 +983,7 @@ namespace ceo190K
                     }
                     else if (criteria.GetRight() is SqlValueExpression)
                     {
-                        rightOperand = (eM)QueryHelpers.Z((SqlValueExpression)criteria.GetRight(), (ComparisonOperand)new eM());
+                        rightOperand = (TypedOperand)QueryHelpers.Z((SqlValueExpression)criteria.GetRight(), (ComparisonOperand)new TypedOperand());
                     }
                     else if (criteria.GetRight() is SqlFormulaColumn)
                     {
@@ -998,7 +998,7 @@ namespace ceo190K
                     }
                     else if (criteria.GetRight() is SqlExpressionList)
                     {
-                        rightOperand = (eM)QueryHelpers.Tm((SqlExpressionList)criteria.GetRight(), (ComparisonOperand)new eM());
+                        rightOperand = (TypedOperand)QueryHelpers.Tm((SqlExpressionList)criteria.GetRight(), (ComparisonOperand)new TypedOperand());
                     }
                     else if (criteria.GetRight() is SqlSubQueryExpression)
                     {
@@ -1277,7 +1277,7 @@ namespace ceo190K
                                 // example, "5 gt Tags" becomes "Tags/any(x: x lt 5)".
                                 if (leftOperand.D != QueryHelpers.OperandKind.MARK_FIELD)
                                 {
-                                    eM swap = rightOperand;
+                                    TypedOperand swap = rightOperand;
                                     rightOperand = leftOperand;
                                     leftOperand = swap;
                                     if (op.Equals("gt"))
@@ -1450,7 +1450,7 @@ namespace ceo190K
             return result;
         }
 
-        private string ResolveOperandType(eM left, eM right)
+        private string ResolveOperandType(TypedOperand left, TypedOperand right)
         {
             string dataType = left.DataType;
             if (AL.fM(dataType))
@@ -1562,9 +1562,9 @@ namespace ceo190K
         /// operands, not fields. Dotted paths become slash paths, for example "Address.City"
         /// becomes "Address/City".
         /// </summary>
-        private eM ResolveColumnOperand(SqlGeneralColumn column)
+        private TypedOperand ResolveColumnOperand(SqlGeneralColumn column)
         {
-            eM operand = new eM();
+            TypedOperand operand = new TypedOperand();
             operand.D = QueryHelpers.OperandKind.MARK_FIELD;
             ColumnInfo info = QueryHelpers.A(column.GetColumnName(), this.C);
             operand.T = info;
@@ -1599,9 +1599,9 @@ namespace ceo190K
         /// matched through the key that j builds. An aggregate that is missing from SELECT is an
         /// error, because the $apply output only exposes aliases.
         /// </summary>
-        private eM ResolveFormulaOperand(SqlFormulaColumn formula, TypedHashtable<string, string> aliases)
+        private TypedOperand ResolveFormulaOperand(SqlFormulaColumn formula, TypedHashtable<string, string> aliases)
         {
-            eM operand = new eM();
+            TypedOperand operand = new TypedOperand();
             operand.D = QueryHelpers.OperandKind.FORMULA;
             if (!m(formula, this.aggregateFunctions))
             {
@@ -2290,8 +2290,8 @@ namespace ceo190K
         private void AppendArithmetic(TextBuilder builder, SqlFormulaColumn formula, SqlExpression leftOperand, SqlExpression operatorExpression, SqlExpression rightOperand)
         {
             string op = this.GetArithmeticOperator(operatorExpression);
-            ODataQueryTranslator.eJ left = this.DescribeOperand(leftOperand, "edm.double");
-            ODataQueryTranslator.eJ right = this.DescribeOperand(rightOperand, "edm.double");
+            ODataQueryTranslator.OperandType left = this.DescribeOperand(leftOperand, "edm.double");
+            ODataQueryTranslator.OperandType right = this.DescribeOperand(rightOperand, "edm.double");
             this.AlignTypes(left, right);
             this.AppendFunctionArgument(leftOperand, left.DataType, builder);
             builder.lq(" ").lq(op).lq(" ");
@@ -2302,7 +2302,7 @@ namespace ceo190K
         /// A literal (not fixed) adopts a type combined with the fixed side, so that for example 2
         /// * Price is formatted to match Price's type.
         /// </summary>
-        private void AlignTypes(ODataQueryTranslator.eJ left, ODataQueryTranslator.eJ right)
+        private void AlignTypes(ODataQueryTranslator.OperandType left, ODataQueryTranslator.OperandType right)
         {
             if (!left.IsFixed && right.IsFixed)
             {
@@ -2331,9 +2331,9 @@ namespace ceo190K
 
         private string GetExpressionType(SqlFormulaColumn formula)
         {
-            ODataQueryTranslator.eJ left = null;
+            ODataQueryTranslator.OperandType left = null;
             string op = null;
-            ODataQueryTranslator.eJ right = null;
+            ODataQueryTranslator.OperandType right = null;
             if (formula.GetParameters().Size() >= 1)
             {
                 op = this.GetArithmeticOperator(formula.GetParameters().Get(0));
@@ -2357,7 +2357,7 @@ namespace ceo190K
         /// type. mul and div prefer a floating type, with div falling back to Edm.Double. mod gives
         /// Edm.Int32 for a floating left side and otherwise keeps the left type.
         /// </summary>
-        private string GetArithmeticType(ODataQueryTranslator.eJ left, string op, ODataQueryTranslator.eJ right)
+        private string GetArithmeticType(ODataQueryTranslator.OperandType left, string op, ODataQueryTranslator.OperandType right)
         {
             string type = "Edm.Double";
             if (left != null && right != null && op != null)
@@ -2497,24 +2497,24 @@ namespace ceo190K
             return op;
         }
 
-        private ODataQueryTranslator.eJ DescribeOperand(SqlExpression expression, string defaultType)
+        private ODataQueryTranslator.OperandType DescribeOperand(SqlExpression expression, string defaultType)
         {
-            ODataQueryTranslator.eJ operand = null;
+            ODataQueryTranslator.OperandType operand = null;
             if (expression is SqlFormulaColumn)
             {
-                operand = new ODataQueryTranslator.eJ();
+                operand = new ODataQueryTranslator.OperandType();
                 operand.DataType = this.GetFunctionReturnType((SqlFormulaColumn)expression);
                 operand.IsFixed = HasFixedType((SqlFormulaColumn)expression);
             }
             else if ((expression is SqlGeneralColumn) && !(expression is SqlWildcardColumn))
             {
-                operand = new ODataQueryTranslator.eJ();
+                operand = new ODataQueryTranslator.OperandType();
                 operand.DataType = this.GetColumnDataType(((SqlGeneralColumn)expression).GetColumnName());
                 operand.IsFixed = true;
             }
             else if (expression is SqlValueExpression)
             {
-                operand = new ODataQueryTranslator.eJ();
+                operand = new ODataQueryTranslator.OperandType();
                 operand.DataType = EdmTypes.S(((SqlValueExpression)expression)
                     .GetParameterDataType());
                 operand.IsFixed = false;
@@ -2534,13 +2534,13 @@ namespace ceo190K
         private string filterClause = "";
         private string orderByClause = "";
         private string expandClause = "";
-        protected internal ODataQueryTranslator.eD dev = new ODataQueryTranslator.eD();
+        protected internal ODataQueryTranslator.ExpandOptions dev = new ODataQueryTranslator.ExpandOptions();
         private string[] aggregateFunctions = ODataDefaults.dcu;
         private ODataQueryTranslator.CountMode countMode = ODataQueryTranslator.CountMode.calcNone;
         protected internal TableColumns C = null;
         private SimpleList<string> customFilterColumns = null;
-        private ODataQueryTranslator.ei applyParts = new ODataQueryTranslator.ei();
-        private ODataQueryTranslator.eC keyLookup = new ODataQueryTranslator.eC();
+        private ODataQueryTranslator.ApplyParts applyParts = new ODataQueryTranslator.ApplyParts();
+        private ODataQueryTranslator.KeyPredicateBuilder keyLookup = new ODataQueryTranslator.KeyPredicateBuilder();
         private bool filterPushedDown = true;
         protected internal string i = "";
         protected internal string a = "";
@@ -2603,34 +2603,34 @@ namespace ceo190K
         {
         }
 
-        internal sealed class eM : TextSlot
+        internal sealed class TypedOperand : TextSlot
         {
             public string DataType = "";
             public bool IsCollection = false;
-            public eM()
+            public TypedOperand()
             {
             }
         }
 
-        protected internal sealed class eD
+        protected internal sealed class ExpandOptions
         {
             public TextBuilder m = new TextBuilder();
             public TextBuilder b = new TextBuilder();
-            public eD()
+            public ExpandOptions()
             {
             }
         }
 
-        internal sealed class eJ
+        internal sealed class OperandType
         {
             public string DataType = null;
             public bool IsFixed = false;
-            public eJ()
+            public OperandType()
             {
             }
         }
 
-        protected internal sealed class ei
+        protected internal sealed class ApplyParts
         {
             public bool HasNoTransformations()
             {
@@ -2642,12 +2642,12 @@ namespace ceo190K
             public string Filter = null;
             public string GroupBy = null;
             public string Having = null;
-            public ei()
+            public ApplyParts()
             {
             }
         }
 
-        protected internal sealed class eC
+        protected internal sealed class KeyPredicateBuilder
         {
             /// <summary>
             /// Counted only once, while the count is still 0. Keys whose internal name starts with
@@ -2746,7 +2746,7 @@ namespace ceo190K
             public int KeyColumnCount = 0;
             public int MatchedKeyCount = 0;
             public TypedHashtable<ColumnInfo, string> KeyValues = new TypedHashtable<ColumnInfo, string>();
-            public eC()
+            public KeyPredicateBuilder()
             {
             }
         }
