@@ -148,7 +148,7 @@ namespace ceo190K {
             var map = new TypedHashtable<string, string>();
             changes.H(false);
             string elementName = N(tableName);
-            var paths = new SimpleList<eZ>();
+            var paths = new SimpleList<WrittenField>();
             for (int i = 0; i < O.ni("fieldname"); i++) {
                 bool merged = false;
                 var path = "";
@@ -223,7 +223,7 @@ namespace ceo190K {
                         var enumerator = paths.C();
                         try {
                             while (enumerator.MoveNext()) {
-                                eZ existing = enumerator.get_Current();
+                                WrittenField existing = enumerator.get_Current();
                                 SimpleList<string> commonSegments = existing.o(path);
                                 if (commonSegments.f() > 1 && AL.tS(existing.C(), fieldUri)) {
                                     // The FieldURI entry for this position is removed from the
@@ -259,7 +259,7 @@ namespace ceo190K {
                         // Only unmerged paths are remembered, so later fields can merge only into
                         // the first occurrence of a field.
                         if (!merged) {
-                            var item = new eZ(path, fieldUri, i);
+                            var item = new WrittenField(path, fieldUri, i);
                             paths.Add(item);
                             path = AddPrefix("t", elementName, path);
                             map.tk(path, fieldValue);
@@ -355,7 +355,7 @@ namespace ceo190K {
         /// Records the value path, field URI and input position of a field already written, so that
         /// later fields can merge into its change element.
         /// </summary>
-        internal sealed class eZ {
+        internal sealed class WrittenField {
             private string fullPath;
 
             private string parentSegment;
@@ -364,7 +364,7 @@ namespace ceo190K {
 
             private int position;
             
-            public eZ(string path, string fieldUri, int index) {
+            public WrittenField(string path, string fieldUri, int index) {
                 // Backslashes are normalised to slashes so that segment matching works.
                 fullPath = AL.Oy(path, "\\", "/");
                 parentSegment = GetParentSegment();
