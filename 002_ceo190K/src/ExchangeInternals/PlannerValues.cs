@@ -77,25 +77,25 @@ namespace ceo190K {
 	/// A constant of the planner: its value (Fe) and text; it is null when its value is; two
 	/// constants compare by value. Y is the unknown (null) constant.
 	/// </summary>
-	internal class INd : Idr {
+	internal class PlannerConstant : Idr {
 		private readonly object value;
 		private readonly string text;
 
-		public INd(object value, string text) {
+		public PlannerConstant(object value, string text) {
 			this.value = value;
 			this.text = text;
 		}
 
-		public static readonly INd Y = new INd(null, "NULL");
+		public static readonly PlannerConstant Y = new PlannerConstant(null, "NULL");
 
 		public object Fe() { return value; }
 
-		public virtual Idr bF() { return new INd(value, text); }
+		public virtual Idr bF() { return new PlannerConstant(value, text); }
 
 		public bool Fc() { return value == null; }
 
 		public int Fi(Idr other) {
-			INd constant = other as INd;
+			PlannerConstant constant = other as PlannerConstant;
 			if (constant == null) {
 				return other == null ? int.MaxValue : GetHashCode() - other.GetHashCode();
 			}

@@ -4,64 +4,64 @@ using System.Collections.Generic;
 
 namespace ceo190K
 {
-	internal class INN : INd
+	internal class TruthValue : PlannerConstant
 	{
-		public static INN j(Idr left, Idr right)
+		public static TruthValue j(Idr left, Idr right)
 		{
-			INN inn;
+			TruthValue result;
 			// Conjunction: if either side is K the result is K; both must be P to give P; every
 			// other mix is g.
-			if (left.Equals(INN.K) || right.Equals(INN.K))
+			if (left.Equals(TruthValue.K) || right.Equals(TruthValue.K))
 			{
-				inn = INN.K;
+				result = TruthValue.K;
 			}
-			else if (left.Equals(INN.P) && right.Equals(INN.P))
+			else if (left.Equals(TruthValue.P) && right.Equals(TruthValue.P))
 			{
-				inn = INN.P;
+				result = TruthValue.P;
 			}
 			else
 			{
-				inn = INN.g;
+				result = TruthValue.g;
 			}
-			return inn;
+			return result;
 		}
 
-		public static INN r(Idr left, Idr right)
+		public static TruthValue r(Idr left, Idr right)
 		{
-			INN inn;
+			TruthValue result;
 			// Disjunction: both sides must be K to give K; either side P gives P; otherwise g.
-			if (left.Equals(INN.K) && right.Equals(INN.K))
+			if (left.Equals(TruthValue.K) && right.Equals(TruthValue.K))
 			{
-				inn = INN.K;
+				result = TruthValue.K;
 			}
-			else if (left.Equals(INN.P) || right.Equals(INN.P))
+			else if (left.Equals(TruthValue.P) || right.Equals(TruthValue.P))
 			{
-				inn = INN.P;
+				result = TruthValue.P;
 			}
 			else
 			{
-				inn = INN.g;
+				result = TruthValue.g;
 			}
-			return inn;
+			return result;
 		}
 
-		private INN() : base(null, null)
+		private TruthValue() : base(null, null)
 		{
 		}
 
-		private INN(bool value) : base(value, value ? "true" : "false")
+		private TruthValue(bool value) : base(value, value ? "true" : "false")
 		{
 		}
 
 		public override string ToString()
 		{
-			return (this.Fe() == null) ? INd.Y.ToString() : base.ToString();
+			return (this.Fe() == null) ? PlannerConstant.Y.ToString() : base.ToString();
 		}
 
 		public override Idr bF()
 		{
 			// Produces a new instance with the same state, not one of the shared static values.
-			return (this.Fe() == null) ? new INN() : new INN((bool)this.Fe());
+			return (this.Fe() == null) ? new TruthValue() : new TruthValue((bool)this.Fe());
 		}
 
 		public override int GetHashCode()
@@ -71,11 +71,11 @@ namespace ceo190K
 			return (this.Fe() == null) ? -int.MaxValue : ((bool)this.Fe() ? int.MaxValue : 0);
 		}
 
-		public static INN K = new INN(true);
+		public static TruthValue K = new TruthValue(true);
 
-		public static INN P = new INN(false);
+		public static TruthValue P = new TruthValue(false);
 
-		public static INN g = new INN();
+		public static TruthValue g = new TruthValue();
 	}
 
 	internal abstract class INP : INu, INE, Idj, Idt, INm, IList<Idr>, ICollection<Idr>, IEnumerable<Idr>, IEnumerable, Idr
