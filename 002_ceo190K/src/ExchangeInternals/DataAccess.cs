@@ -93,7 +93,7 @@ namespace ceo190K {
 				List<ColumnInfo> columns = new List<ColumnInfo>();
 				foreach (OperationItem row in outputs) {
 					foreach (string output in row.nO()) {
-						if (!columns.Exists(c => StringHelpers.I(c.GetColumnName(), output))) {
+						if (!columns.Exists(c => StringHelpers.EqualsIgnoreCase(c.GetColumnName(), output))) {
 							columns.Add(new ColumnInfo(output, ColumnInfo.DATA_TYPE_VARCHAR, 2000));
 						}
 					}
@@ -116,7 +116,7 @@ namespace ceo190K {
 					}
 				}
 			}
-			bool attendees = StringHelpers.I(table, "Calendar_RequiredAttendees") || StringHelpers.I(table, "Calendar_OptionalAttendees");
+			bool attendees = StringHelpers.EqualsIgnoreCase(table, "Calendar_RequiredAttendees") || StringHelpers.EqualsIgnoreCase(table, "Calendar_OptionalAttendees");
 			string name;
 			switch (parser.GetStatementType()) {
 				case StatementType.SELECT: name = Graph ? "EXECUTESEARCH" : "SELECT"; break;
@@ -143,7 +143,7 @@ namespace ceo190K {
 				SharePointProvider.RequestParameters pseudo = new SharePointProvider.RequestParameters();
 				pseudo.Add("ispseudocolumn", "true");
 				foreach (string input in inputs ? values.nO() : new string[0]) {
-					if (!Array.Exists(tableColumns, c => StringHelpers.I(c.GetColumnName(), input))) {
+					if (!Array.Exists(tableColumns, c => StringHelpers.EqualsIgnoreCase(c.GetColumnName(), input))) {
 						columns.Add(new ColumnInfo(new ColumnInfo(input, ColumnInfo.DATA_TYPE_VARCHAR, 2000), pseudo));
 					}
 				}
@@ -202,7 +202,7 @@ namespace ceo190K {
 			}
 			foreach (SqlColumn c in list) {
 				foreach (ColumnInfo column in columns) {
-					if (StringHelpers.I(column.GetColumnName(), c.GetColumnName())) {
+					if (StringHelpers.EqualsIgnoreCase(column.GetColumnName(), c.GetColumnName())) {
 						chosen.Add(column);
 					}
 				}
@@ -222,7 +222,7 @@ namespace ceo190K {
 			}
 
 			protected override SqlColumn Visit(SqlColumn column) {
-				if (column is SqlGeneralColumn && !Array.Exists(columns, c => StringHelpers.I(c.GetColumnName(), column.GetColumnName())) && !Array.Exists(Inputs, i => StringHelpers.I(i, column.GetColumnName()))) {
+				if (column is SqlGeneralColumn && !Array.Exists(columns, c => StringHelpers.EqualsIgnoreCase(c.GetColumnName(), column.GetColumnName())) && !Array.Exists(Inputs, i => StringHelpers.EqualsIgnoreCase(i, column.GetColumnName()))) {
 					throw new OperationException("", XI.u("The column {0} does not exist.", column.GetColumnName()));
 				}
 				return base.Visit(column);
@@ -284,7 +284,7 @@ namespace ceo190K {
 			if (SqlMemoryQuery.IsEnhanced(query) || (ews && statement is SqlSelectStatement && statement.GetCriteria() != null)) {
 				return new SqlMemoryQuery(next, true, false).ExecuteQuery(query, parameters, behavior);
 			}
-			if (!ews || (parser.GetStatementType() != StatementType.UPDATE && parser.GetStatementType() != StatementType.DELETE) || StringHelpers.I(statement.GetTableName(), "Calendar_RequiredAttendees") || StringHelpers.I(statement.GetTableName(), "Calendar_OptionalAttendees") || StringHelpers.I(statement.GetTableName(), "Folders")) {
+			if (!ews || (parser.GetStatementType() != StatementType.UPDATE && parser.GetStatementType() != StatementType.DELETE) || StringHelpers.EqualsIgnoreCase(statement.GetTableName(), "Calendar_RequiredAttendees") || StringHelpers.EqualsIgnoreCase(statement.GetTableName(), "Calendar_OptionalAttendees") || StringHelpers.EqualsIgnoreCase(statement.GetTableName(), "Folders")) {
 				return base.ExecuteQuery(query, parameters, behavior);
 			}
 			SqlSelectStatement select = new SqlSelectStatement(statement.GetDialectProcessor());
@@ -313,7 +313,7 @@ namespace ceo190K {
 				return and.GetLogicOp() == SqlLogicalOperator.And ? Inputs(and.GetRight(), Inputs(and.GetLeft(), condition, columns), columns) : condition;
 			}
 			SqlGeneralColumn column = where is SqlCriteria ? ((SqlCriteria)where).GetLeft() as SqlGeneralColumn : null;
-			return column == null || Array.Exists(columns, c => StringHelpers.I(c.GetColumnName(), column.GetColumnName())) ? condition : new SqlCondition(condition, SqlLogicalOperator.And, where);
+			return column == null || Array.Exists(columns, c => StringHelpers.EqualsIgnoreCase(c.GetColumnName(), column.GetColumnName())) ? condition : new SqlCondition(condition, SqlLogicalOperator.And, where);
 		}
 	}
 

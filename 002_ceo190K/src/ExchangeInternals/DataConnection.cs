@@ -180,7 +180,7 @@ namespace ceo190K {
 
 		/// <summary>Whether the provider's capability list (ProviderInfo.I) names the capability.</summary>
 		internal bool IV(string capability) {
-			return Array.Exists(ProviderInfo.I().Split(','), c => StringHelpers.I(c.Trim(), capability));
+			return Array.Exists(ProviderInfo.I().Split(','), c => StringHelpers.EqualsIgnoreCase(c.Trim(), capability));
 		}
 
 		internal CatalogInfo[] Q() {
@@ -195,7 +195,7 @@ namespace ceo190K {
 		internal TableListing l(string catalog, string schema, string table, string[] tableTypes, TableListingOptions options) {
 			List<TableInfo> found = new List<TableInfo>();
 			foreach (TableInfo info in GetTables(catalog, schema, table)) {
-				if (tableTypes == null || tableTypes.Length == 0 || Array.Exists(tableTypes, t => StringHelpers.I(t, info.GetTableType()))) {
+				if (tableTypes == null || tableTypes.Length == 0 || Array.Exists(tableTypes, t => StringHelpers.EqualsIgnoreCase(t, info.GetTableType()))) {
 					found.Add(info);
 				}
 			}
@@ -299,7 +299,7 @@ namespace ceo190K {
 			}
 			List<TableInfo> found = new List<TableInfo>();
 			foreach (string name in tables.Keys) {
-				if (AL.fM(table) || StringHelpers.I(name, table)) {
+				if (AL.fM(table) || StringHelpers.EqualsIgnoreCase(name, table)) {
 					found.Add(new TableInfo(GetCatalogName(), GetSchemaName(), name, "TABLE", null, "", false, null));
 				}
 			}
@@ -335,7 +335,7 @@ namespace ceo190K {
 			if (AL.fM(name)) {
 				return tables;
 			}
-			return Array.FindAll(tables, t => StringHelpers.I(t.GetTableName(), name));
+			return Array.FindAll(tables, t => StringHelpers.EqualsIgnoreCase(t.GetTableName(), name));
 		}
 
 		/// <summary>The tables or views a Graph procedure lists (TableName, Description and the other values as extra information).</summary>
@@ -361,7 +361,7 @@ namespace ceo190K {
 			}
 			List<ColumnInfo> columns = new List<ColumnInfo>();
 			foreach (OperationItem row in RunGraph("LISTCOLUMNS", table)) {
-				if (!AL.fM(row.nX("TableName")) && !StringHelpers.I(row.nX("TableName"), table)) {
+				if (!AL.fM(row.nX("TableName")) && !StringHelpers.EqualsIgnoreCase(row.nX("TableName"), table)) {
 					continue;
 				}
 				RequestParameters extra = new RequestParameters();
@@ -392,7 +392,7 @@ namespace ceo190K {
 				return GraphColumns(table);
 			}
 			foreach (KeyValuePair<string, ColumnInfo[]> entry in tables) {
-				if (StringHelpers.I(entry.Key, table)) {
+				if (StringHelpers.EqualsIgnoreCase(entry.Key, table)) {
 					return entry.Value;
 				}
 			}
@@ -404,7 +404,7 @@ namespace ceo190K {
 			List<SpInfo> found = new List<SpInfo>();
 			foreach (string key in ExchangeProviderConfig.I.Keys) {
 				string name = key.Substring(key.LastIndexOf('.') + 1);
-				if ((AL.fM(procedure) || StringHelpers.I(name, procedure)) && !found.Exists(p => StringHelpers.I(p.GetProcedureName(), name))) {
+				if ((AL.fM(procedure) || StringHelpers.EqualsIgnoreCase(name, procedure)) && !found.Exists(p => StringHelpers.EqualsIgnoreCase(p.GetProcedureName(), name))) {
 					found.Add(new SpInfo(GetCatalogName(), GetSchemaName(), name, "PROCEDURE", null, null));
 				}
 			}

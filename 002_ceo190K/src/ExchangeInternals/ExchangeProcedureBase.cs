@@ -52,7 +52,7 @@ namespace ceo190K {
 		/// <summary>The position of a name in a list, case ignored; -1 when absent.</summary>
 		public static int m(string[] names, string name) {
 			for (int i = 0; i < names.Length; i++) {
-				if (StringHelpers.I(names[i], name)) {
+				if (StringHelpers.EqualsIgnoreCase(names[i], name)) {
 					return i;
 				}
 			}

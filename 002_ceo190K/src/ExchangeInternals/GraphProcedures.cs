@@ -73,7 +73,7 @@ namespace ceo190K {
 			ColumnInfo[] columns = QueryHelpers.j(ddd, table);
 			foreach (SqlColumn column in query.GetStatement().GetColumns()) {
 				foreach (ColumnInfo info in columns) {
-					if (!StringHelpers.I(info.GetColumnName(), column.GetColumnName()) || info.GetIsReadonly()) continue;
+					if (!StringHelpers.EqualsIgnoreCase(info.GetColumnName(), column.GetColumnName()) || info.GetIsReadonly()) continue;
 					string name = AL.tN(info.GetExtraInfo("other:internalcolumnname"), info.GetColumnName());
 					w.yq("propertyname", name);
 					w.yq("propertyvalue", column.IsValueNull() ? "" : column.EvaluateValue().GetValueAsString(""));

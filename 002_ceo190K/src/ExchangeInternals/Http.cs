@@ -271,7 +271,7 @@ namespace ceo190K {
 			}
 			foreach (string name in settings.headers.Keys()) {
 				string value = Convert.ToString(settings.headers.p(name));
-				if (StringHelpers.I(name, "accept")) {
+				if (StringHelpers.EqualsIgnoreCase(name, "accept")) {
 					request.Accept = value;
 				} else {
 					request.Headers[name] = value;

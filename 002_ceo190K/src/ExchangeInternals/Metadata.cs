@@ -52,7 +52,7 @@ namespace ceo190K {
 					continue;
 				}
 				string t = item.Substring(0, eq).Trim();
-				if (t == "*" || StringHelpers.I(t, table)) {
+				if (t == "*" || StringHelpers.EqualsIgnoreCase(t, table)) {
 					list.Add(new PseudoColumn(t, item.Substring(eq + 1).Trim()));
 				}
 			}
@@ -61,7 +61,7 @@ namespace ceo190K {
 
 		/// <summary>Whether the pseudo columns name the column ('*' names all).</summary>
 		public static bool p(SimpleList<PseudoColumn> columns, string column) {
-			return columns.Exists(c => c.Column == "*" || StringHelpers.I(c.Column, column));
+			return columns.Exists(c => c.Column == "*" || StringHelpers.EqualsIgnoreCase(c.Column, column));
 		}
 	}
 

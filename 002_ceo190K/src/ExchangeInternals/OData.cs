@@ -109,7 +109,7 @@ namespace ceo190K {
 		/// </summary>
 		public static string T(string type, string value, double odataVersion, string paramPrefix, bool useUTC, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, string customDateTimeFormat, bool encodeValue, bool isKey) {
 			type = (type ?? "").ToLower();
-			if (type.IndexOf("edm.") > 0) type = StringHelpers.V(type, type.IndexOf("edm."));
+			if (type.IndexOf("edm.") > 0) type = StringHelpers.Substring(type, type.IndexOf("edm."));
 
 			if (value == null) {
 				value = "null";

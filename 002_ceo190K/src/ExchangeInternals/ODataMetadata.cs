@@ -12,10 +12,10 @@ namespace ceo190K {
 		/// <summary>A table (or view) by name; unknown: null, or with strict an error.</summary>
 		public static TableInfo p(IDataConnection connection, string catalog, string schema, string table, bool strict, bool includeHidden) {
 			foreach (TableInfo info in connection.GetTables(catalog, schema, null)) {
-				if (StringHelpers.I(info.GetTableName(), table)) return info;
+				if (StringHelpers.EqualsIgnoreCase(info.GetTableName(), table)) return info;
 			}
 			foreach (TableInfo info in connection.GetViews(catalog, schema, null)) {
-				if (StringHelpers.I(info.GetTableName(), table)) return info;
+				if (StringHelpers.EqualsIgnoreCase(info.GetTableName(), table)) return info;
 			}
 			if (strict) {
 				throw ODataResources.CreateError("ODataQuery", "Unable to find the table {0}.", table);
@@ -145,7 +145,7 @@ namespace ceo190K {
 			SqlCollection<SqlColumn> found = new SqlCollection<SqlColumn>();
 			if (statement.GetColumns() != null) {
 				foreach (SqlColumn column in statement.GetColumns()) {
-					if (StringHelpers.I(column.GetColumnName(), name) || (!AL.fM(alias) && StringHelpers.I(column.GetColumnName(), alias))) {
+					if (StringHelpers.EqualsIgnoreCase(column.GetColumnName(), name) || (!AL.fM(alias) && StringHelpers.EqualsIgnoreCase(column.GetColumnName(), alias))) {
 						found.Add(column);
 					}
 				}

@@ -202,7 +202,7 @@ namespace ceo190K {
 				string name = column.GetExtraInfo("other:internalcolumnname");
 				if (AL.fM(name) || name.IndexOf("EvdeFen.") == 0 || AL.tH(column.GetExtraInfo("other:isnavigation"), false)) continue;
 				name = name.Replace(".", "_").Replace("/", "_");
-				if (StringHelpers.I(name, column.GetColumnName())) continue;
+				if (StringHelpers.EqualsIgnoreCase(name, column.GetColumnName())) continue;
 				name = name.ToLower();
 				if (!skipEtag && ddb && name.IndexOf("etag") == 0) continue;
 				aliases.tk(name, column.GetColumnName().ToLower());
@@ -217,7 +217,7 @@ namespace ceo190K {
 
 		/// <summary>A name cut to 127 characters.</summary>
 		public static string bL(string text) {
-			return text.Length <= 127 ? text : StringHelpers.V(text, 0, 127);
+			return text.Length <= 127 ? text : StringHelpers.Substring(text, 0, 127);
 		}
 
 		/// <summary>The URL of a table: its href (relative to the service URL), else the service URL and its name.</summary>
@@ -262,7 +262,7 @@ namespace ceo190K {
 			for (int r = 1; r <= response.ns("responseheader:name"); r++) {
 				string responseValue = response.nX("responseheader:value#" + r);
 				for (int h = 1; h <= request.ns("odata:header_name"); h++) {
-					if (!StringHelpers.I(responseValue, request.nX("odata:header_name#" + h))) continue;
+					if (!StringHelpers.EqualsIgnoreCase(responseValue, request.nX("odata:header_name#" + h))) continue;
 					string headerValue = request.nX("odata:header_value#" + h);
 					if (AL.fM(headerValue)) {
 						query.E(0);
@@ -274,7 +274,7 @@ namespace ceo190K {
 			if (query.T() > 0) {
 				url = request.nX("fullurl");
 				string first = response.nX("responseheader:name#1");
-				if (url.Contains(first)) url = StringHelpers.V(url, 0, url.IndexOf(first));
+				if (url.Contains(first)) url = StringHelpers.Substring(url, 0, url.IndexOf(first));
 				if (!url.EndsWith("?") && !url.EndsWith("&")) url += url.Contains("?") ? "&" : "?";
 				url += query.ToString();
 			}
@@ -289,12 +289,12 @@ namespace ceo190K {
 			for (int index = 1; index <= response.ns("odata:header_name"); index++) {
 				string name = response.nX("odata:header_name#" + index);
 				string value = response.nX("odata:header_value#" + index);
-				if (AL.fM(connection.GetConnectionProperty("_sapcsrftoken")) && StringHelpers.I(name, "X-CSRF-Token")) {
+				if (AL.fM(connection.GetConnectionProperty("_sapcsrftoken")) && StringHelpers.EqualsIgnoreCase(name, "X-CSRF-Token")) {
 					connection.SetConnectionProperty("_sapcsrftoken", value);
-				} else if (AL.fM(connection.GetConnectionProperty("_sapcookie")) && StringHelpers.I(name, "cookies")) {
+				} else if (AL.fM(connection.GetConnectionProperty("_sapcookie")) && StringHelpers.EqualsIgnoreCase(name, "cookies")) {
 					connection.SetConnectionProperty("_sapcookie", value);
-				} else if (AL.fM(connection.GetConnectionProperty("_DetectedODataVersion")) && (StringHelpers.I(name, "OData-Version") || StringHelpers.I(name, "DataServiceVersion"))) {
-					connection.SetConnectionProperty("_DetectedODataVersion", value.IndexOf(';') > -1 ? StringHelpers.V(value, 0, value.IndexOf(';')) : value);
+				} else if (AL.fM(connection.GetConnectionProperty("_DetectedODataVersion")) && (StringHelpers.EqualsIgnoreCase(name, "OData-Version") || StringHelpers.EqualsIgnoreCase(name, "DataServiceVersion"))) {
+					connection.SetConnectionProperty("_DetectedODataVersion", value.IndexOf(';') > -1 ? StringHelpers.Substring(value, 0, value.IndexOf(';')) : value);
 				}
 			}
 		}
@@ -305,11 +305,11 @@ namespace ceo190K {
 				return schema.B.E(name);
 			}
 			if (!AL.fM(schema.C) && name.StartsWith(schema.C + ".")) {
-				string shortName = StringHelpers.V(name, schema.C.Length + 1);
+				string shortName = StringHelpers.Substring(name, schema.C.Length + 1);
 				return schema.B.E(schema.I + "." + shortName);
 			}
 			if (!AL.fM(schema.I) && name.StartsWith(schema.I + ".")) {
-				string shortName = StringHelpers.V(name, schema.I.Length + 1);
+				string shortName = StringHelpers.Substring(name, schema.I.Length + 1);
 				return AL.fM(schema.C) ? null : schema.B.E(schema.C + "." + shortName);
 			}
 			return null;

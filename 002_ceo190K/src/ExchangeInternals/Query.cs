@@ -187,7 +187,7 @@ namespace ceo190K {
 				return null;
 			}
 			foreach (QueryParameter p in parameters) {
-				if (StringHelpers.I(p.GetName().TrimStart('@', ':'), name.TrimStart('@', ':'))) {
+				if (StringHelpers.EqualsIgnoreCase(p.GetName().TrimStart('@', ':'), name.TrimStart('@', ':'))) {
 					return p;
 				}
 			}

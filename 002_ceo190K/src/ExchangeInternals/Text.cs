@@ -34,23 +34,23 @@ namespace ceo190K {
 	}
 
 	/// <summary>
-	/// Substring and comparison helpers with Java-style end indexes: V(s, begin, end).
+	/// Substring and comparison helpers with Java-style end indexes: Substring(s, begin, end).
 	/// </summary>
 	internal static class StringHelpers {
-		public static string V(string value, int begin) {
+		public static string Substring(string value, int begin) {
 			return value.Substring(begin);
 		}
-		public static string V(string value, int begin, int end) {
+		public static string Substring(string value, int begin, int end) {
 			return value.Substring(begin, end - begin);
 		}
-		public static string C(TextBuilder value, int begin, int end) {
-			return V(value.ToString(), begin, end);
+		public static string Substring(TextBuilder value, int begin, int end) {
+			return Substring(value.ToString(), begin, end);
 		}
 		/// <summary>Splits on a separator text.</summary>
-		public static string[] m(string value, string separator) {
+		public static string[] Split(string value, string separator) {
 			return value.Split(new string[] { separator }, StringSplitOptions.None);
 		}
-		public static bool I(string a, string b) {
+		public static bool EqualsIgnoreCase(string a, string b) {
 			return string.Equals(a, b, StringComparison.OrdinalIgnoreCase);
 		}
 	}

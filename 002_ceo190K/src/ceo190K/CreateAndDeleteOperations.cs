@@ -151,9 +151,9 @@ namespace ceo190K {
 					// This compares the path with its last character removed against "/". It
 					// therefore only trims when the whole path is two characters long and begins
 					// with "/".
-					flag = !StringHelpers.V( path, 0, path.Length - 1 ).Equals( "/" );
+					flag = !StringHelpers.Substring( path, 0, path.Length - 1 ).Equals( "/" );
 					if ( !flag ) {
-						path = StringHelpers.V( path, 0, path.Length - 1 );
+						path = StringHelpers.Substring( path, 0, path.Length - 1 );
 					}
 					// Every path segment gets the "t:" types-namespace prefix. For example,
 					// "Folder/DisplayName" becomes "t:Folder/t:DisplayName". The basePath argument
@@ -176,7 +176,7 @@ namespace ceo190K {
 						if ( !flag ) {
 							// The attribute goes on the element that precedes {key}. For example,
 							// "t:A/t:B{key}/t:C" puts @Key on "t:A/t:B".
-							xml.B( StringHelpers.V( path, 0, path.IndexOf( "{key}" ) ) + "@Key", otherIndex );
+							xml.B( StringHelpers.Substring( path, 0, path.IndexOf( "{key}" ) ) + "@Key", otherIndex );
 						} else {
 							xml.B( path + "@Key", otherIndex );
 						}
@@ -351,9 +351,9 @@ namespace ceo190K {
 					if ( !flag ) {
 						path = this.u( basePath, otherXPath, otherIndex );
 					}
-					flag = !StringHelpers.V( path, 0, path.Length - 1 ).Equals( "/" );
+					flag = !StringHelpers.Substring( path, 0, path.Length - 1 ).Equals( "/" );
 					if ( !flag ) {
-						path = StringHelpers.V( path, 0, path.Length - 1 );
+						path = StringHelpers.Substring( path, 0, path.Length - 1 );
 					}
 					path = this.PrefixPath( "t", basePath, path );
 					flag = path.IndexOf( "{rec_type}" ) <= -1;
@@ -389,10 +389,10 @@ namespace ceo190K {
 						// A Key attribute is written at most once per element. Its path is
 						// recorded in usedPaths so that later fields sharing the same keyed
 						// element do not emit a second @Key.
-						flag = path.IndexOf( "{key}" ) <= -1 || !( usedPaths.IndexOf( StringHelpers.V( path, 0, path.IndexOf( "{key}" ) ) + "@Key" ) < 0 );
+						flag = path.IndexOf( "{key}" ) <= -1 || !( usedPaths.IndexOf( StringHelpers.Substring( path, 0, path.IndexOf( "{key}" ) ) + "@Key" ) < 0 );
 						if ( !flag ) {
-							xml.B( StringHelpers.V( path, 0, path.IndexOf( "{key}" ) ) + "@Key", otherIndex );
-							usedPaths.Add( StringHelpers.V( path, 0, path.IndexOf( "{key}" ) ) + "@Key" );
+							xml.B( StringHelpers.Substring( path, 0, path.IndexOf( "{key}" ) ) + "@Key", otherIndex );
+							usedPaths.Add( StringHelpers.Substring( path, 0, path.IndexOf( "{key}" ) ) + "@Key" );
 						} else {
 							// This branch only runs when the path has no {key} marker. The
 							// attribute then goes on the full path, and again only if it has not
@@ -423,7 +423,7 @@ namespace ceo190K {
 				string entry = paths.FP( index );
 				bool flag = entry.IndexOf( "[" ) <= -1;
 				if ( !flag ) {
-					entry = StringHelpers.V( entry, 0, entry.IndexOf( "[" ) );
+					entry = StringHelpers.Substring( entry, 0, entry.IndexOf( "[" ) );
 				}
 				flag = !entry.Equals( path );
 				if ( !flag ) {

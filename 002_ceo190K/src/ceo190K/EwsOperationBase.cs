@@ -176,12 +176,12 @@ namespace ceo190K
         public String u(String relationship, String response, String columnname)
         {
             Int32 indexvalue = response.IndexOf(relationship + "/");
-            String temp = StringHelpers.V(response, indexvalue);
+            String temp = StringHelpers.Substring(response, indexvalue);
             Int32 openBracket = temp.IndexOf("[");
             Int32 closeBracket = temp.IndexOf("]");
             if (openBracket > 0 && closeBracket > 0 && !AL.fM(columnname))
             {
-                temp = StringHelpers.V(temp, 0, openBracket);
+                temp = StringHelpers.Substring(temp, 0, openBracket);
             }
             return temp;
         }

@@ -92,13 +92,13 @@ namespace ceo190K
 						for (int i = 0; i < columnInfos.Length; i = i + 1)
 						{
 							ColumnInfo columnInfo = columnInfos[i];
-							if (StringHelpers.I(columnName, columnInfo.GetColumnName()))
+							if (StringHelpers.EqualsIgnoreCase(columnName, columnInfo.GetColumnName()))
 							{
 								columnName = columnInfo.GetColumnName();
 								break;
 							}
 						}
-						if (!StringHelpers.I(columnName, "parentfolderid"))
+						if (!StringHelpers.EqualsIgnoreCase(columnName, "parentfolderid"))
 						{
 							iNb.Add(columnName);
 						}
@@ -284,14 +284,14 @@ namespace ceo190K
 						for (int i = 0; i < columnInfos.Length; i = i + 1)
 						{
 							ColumnInfo columnInfo = columnInfos[i];
-							if (StringHelpers.I(serverValue, columnInfo.GetColumnName()))
+							if (StringHelpers.EqualsIgnoreCase(serverValue, columnInfo.GetColumnName()))
 							{
 								serverValue = columnInfo.GetColumnName();
 								fieldNameSetter.Add(serverValue);
 								break;
 							}
 						}
-						if (StringHelpers.I(serverValue, "parentfolderid"))
+						if (StringHelpers.EqualsIgnoreCase(serverValue, "parentfolderid"))
 						{
 							continue;
 						}
@@ -601,15 +601,15 @@ namespace ceo190K
 												text2 = "Contains";
 												string text6 = "";
 												string text7 = "Exact";
-												if (value.StartsWith("%") && StringHelpers.V(value, 1).EndsWith("%"))
+												if (value.StartsWith("%") && StringHelpers.Substring(value, 1).EndsWith("%"))
 												{
 													text6 = "Substring";
-													value = StringHelpers.V(value, 1, value.Length - 1);
+													value = StringHelpers.Substring(value, 1, value.Length - 1);
 												}
 												else if (value.EndsWith("%"))
 												{
 													text6 = "Prefixed";
-													value = StringHelpers.V(value, 0, value.Length - 1);
+													value = StringHelpers.Substring(value, 0, value.Length - 1);
 												}
 												else if (value.StartsWith("%"))
 												{

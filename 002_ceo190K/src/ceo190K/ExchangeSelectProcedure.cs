@@ -70,7 +70,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     string parentfolderid="";
     
     //cache the content setting
-    includeContent=AL.tH(y.GetConnectionProperty("IncludeContent"),false) && !StringHelpers.I(base.c,"Folders") && !StringHelpers.I(base.c,"Calendar_OptionalAttendees") && !StringHelpers.I(base.c,"Calendar_RequiredAttendees");
+    includeContent=AL.tH(y.GetConnectionProperty("IncludeContent"),false) && !StringHelpers.EqualsIgnoreCase(base.c,"Folders") && !StringHelpers.EqualsIgnoreCase(base.c,"Calendar_OptionalAttendees") && !StringHelpers.EqualsIgnoreCase(base.c,"Calendar_RequiredAttendees");
     
     //people seem to think that you cannot retrieve a folder or contact if you use get object - so we have to work this out.
     useCalendarView=AL.tH(r.nX("UseCalendarView"),false);
@@ -371,7 +371,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 		//now make the call to scan the returned elements - there is always a structure existing before now 
 		string result=value;
 		string typeValue=response.Q(prefix+":"+recurringTypeElements[index]);//find the counterpart xml element 
-	 	if(!AL.fM(typeValue) && StringHelpers.I(typeValue,recurringMasterValues[index])){
+	 	if(!AL.fM(typeValue) && StringHelpers.EqualsIgnoreCase(typeValue,recurringMasterValues[index])){
 		 	result=recurringValues[index];
 		}
 		return result;
@@ -400,7 +400,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
         ObjectList elements=response.u("ews:*");
         for(int position=0;position<elements.u();position++){
           string name=(string)elements.m(position);//the xml items are 4 prefixed 
-          name=StringHelpers.V(name,4);//remove leading ews:
+          name=StringHelpers.Substring(name,4);//remove leading ews:
           if(columnNames.ContainsKey(name)){
 						string column=(string)columnNames.p(name);
 						string value="";
@@ -464,7 +464,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 				// Only names with both a prefix and a path separator can map to an indexed xpath.
 				if (name.Contains("_") && name.Contains(":"))
 				{
-					string prefix=StringHelpers.V(name,0,name.IndexOf(":"));
+					string prefix=StringHelpers.Substring(name,0,name.IndexOf(":"));
 					string key=BuildIndexKey(name,response,names).Replace("_","/").Replace(":","/");
 					if(xpathIndex.ContainsKey(key)){
 						//deal with the odd item within a collection being indexed by id, whilst we normally use name
@@ -504,29 +504,29 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
       //this is a collection
 		  string keyValue=response.Q(name);
       name=name.Replace("@key","");
-      if(AL.QJ(StringHelpers.V(name,name.LastIndexOf('_')).Replace("_",""))){
-		    name=StringHelpers.V(name,0,name.LastIndexOf("_"));
+      if(AL.QJ(StringHelpers.Substring(name,name.LastIndexOf('_')).Replace("_",""))){
+		    name=StringHelpers.Substring(name,0,name.LastIndexOf("_"));
       }
       //cut off the tags suffix and save the remaining string - convert to a base index
       int rows = 0;
-      if(AL.QJ(StringHelpers.V(keyValue,keyValue.Length - 1))){
-        rows=AL.tm(StringHelpers.V(keyValue,keyValue.Length-1),0) - 1;
+      if(AL.QJ(StringHelpers.Substring(keyValue,keyValue.Length - 1))){
+        rows=AL.tm(StringHelpers.Substring(keyValue,keyValue.Length-1),0) - 1;
       }
       
       key=name+"["+rows+"]";
       
-    }else if(names.Contains(StringHelpers.V(name,0, name.LastIndexOf('_'))+"@key")){
+    }else if(names.Contains(StringHelpers.Substring(name,0, name.LastIndexOf('_'))+"@key")){
       //this is a previously discovered collection, so append the key found
-      string parentKey=response.Q(StringHelpers.V(name,0, name.LastIndexOf('_'))+"@key").ToLower();
+      string parentKey=response.Q(StringHelpers.Substring(name,0, name.LastIndexOf('_'))+"@key").ToLower();
       //get the base index
-      string baseName=StringHelpers.V(name,0, name.LastIndexOf("_"));
-      if(AL.QJ(StringHelpers.V(baseName,baseName.LastIndexOf('_')).Replace("_",""))){
-        baseName=StringHelpers.V(baseName,0,baseName.LastIndexOf('_'));
+      string baseName=StringHelpers.Substring(name,0, name.LastIndexOf("_"));
+      if(AL.QJ(StringHelpers.Substring(baseName,baseName.LastIndexOf('_')).Replace("_",""))){
+        baseName=StringHelpers.Substring(baseName,0,baseName.LastIndexOf('_'));
       } 
      
       // A child of a known collection is keyed as "base/parentKey" followed by the child's own
       // "_suffix".
-      key=baseName+"/"+parentKey+StringHelpers.V(name, name.LastIndexOf('_'));
+      key=baseName+"/"+parentKey+StringHelpers.Substring(name, name.LastIndexOf('_'));
     }else if(names.Contains(name+"@key")){
       //this is also a collection but is supposed to infer a new table 
       //return the special value so it is not parsed again
@@ -543,9 +543,9 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     if(name.Contains("@key") && xpathIndex.ContainsValue(response.Q(name).ToLower())){
       name=name.Replace("@key","");    
       int index=0;
-      if(AL.QJ(StringHelpers.V(name,name.LastIndexOf('_')).Replace("_",""))){
-        index=AL.tm(StringHelpers.V(name,name.LastIndexOf('_')).Replace("_",""),0);
-		    name=StringHelpers.V(name,0,name.LastIndexOf("_"));
+      if(AL.QJ(StringHelpers.Substring(name,name.LastIndexOf('_')).Replace("_",""))){
+        index=AL.tm(StringHelpers.Substring(name,name.LastIndexOf('_')).Replace("_",""),0);
+		    name=StringHelpers.Substring(name,0,name.LastIndexOf("_"));
       }
       // Indexed values are stored one-based: a suffix of _0 reads "name#1".
       return response.Q(name+"#"+(++index));
@@ -607,7 +607,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
       }
       // The trailing comma is removed from the joined id list, for example "a,b,".
       if(ids.T()>0 && ids.f(ids.T()-1)==','){
-        itemids=StringHelpers.C(ids,0,ids.T()-1);
+        itemids=StringHelpers.Substring(ids,0,ids.T()-1);
       }
     
     }else{
@@ -664,14 +664,14 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 				int typeIndex=recurrenceTypes.ToLower().IndexOf(first);
 				int durationIndex=recurrenceDurations.ToLower().IndexOf(second);
 				
-				response.yc("ews:Recurrence_Type",StringHelpers.V(recurrenceTypes,typeIndex,typeIndex+first.Length));
-				response.yc("ews:Recurrence_Duration",StringHelpers.V(recurrenceDurations,durationIndex,durationIndex+second.Length));
+				response.yc("ews:Recurrence_Type",StringHelpers.Substring(recurrenceTypes,typeIndex,typeIndex+first.Length));
+				response.yc("ews:Recurrence_Duration",StringHelpers.Substring(recurrenceDurations,durationIndex,durationIndex+second.Length));
 			}else if(recurrenceTypes.ToLower().IndexOf(second)>-1 && recurrenceDurations.ToLower().IndexOf(first)>-1){
 				int typeIndex=recurrenceTypes.ToLower().IndexOf(second);
 				int durationIndex=recurrenceDurations.ToLower().IndexOf(first);
 				
-				response.yc("ews:Recurrence_Type",StringHelpers.V(recurrenceTypes,typeIndex,typeIndex+second.Length));
-				response.yc("ews:Recurrence_Duration",StringHelpers.V(recurrenceDurations,durationIndex,durationIndex+first.Length));
+				response.yc("ews:Recurrence_Type",StringHelpers.Substring(recurrenceTypes,typeIndex,typeIndex+second.Length));
+				response.yc("ews:Recurrence_Duration",StringHelpers.Substring(recurrenceDurations,durationIndex,durationIndex+first.Length));
 			}
     }
 		
@@ -681,7 +681,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 				result.yh("ews:Recurrence_Interval",result.nX(name));
 				// The type name is the element name with the 4-character prefix and the
 				// 20-character "_recurrence_interval" suffix removed.
-				result.yh("ews:Recurrence_Type",StringHelpers.V(name, 4, name.Length-20));
+				result.yh("ews:Recurrence_Type",StringHelpers.Substring(name, 4, name.Length-20));
 			}
 		}
 		
@@ -691,7 +691,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 				result.yh("ews:Recurrence_StartDate",result.nX(name));
 				// This uses the same trimming as the interval above, with the 21-character
 				// "_recurrence_startdate" suffix.
-				result.yh("ews:Recurrence_Duration",StringHelpers.V(name, 4, name.Length-21));
+				result.yh("ews:Recurrence_Duration",StringHelpers.Substring(name, 4, name.Length-21));
 			}
 		}
 

@@ -117,8 +117,8 @@ namespace ceo190K  {
 							if (dot < 0) {
 								dot = fileName.Length;
 							}
-							string baseName = StringHelpers.V(fileName, 0, dot);
-							string extension = StringHelpers.V(fileName, dot);
+							string baseName = StringHelpers.Substring(fileName, 0, dot);
+							string extension = StringHelpers.Substring(fileName, dot);
 							int counter = 1;
 							string candidate = baseName + "(" + counter + ")" + extension;
 							while (AL.Mf(folder + candidate) == true) {
@@ -179,10 +179,10 @@ namespace ceo190K  {
 			if (AL.fM(value)) {
 				bodyType = "Best";
 			}
-			else if (StringHelpers.I(value, "best")) {
+			else if (StringHelpers.EqualsIgnoreCase(value, "best")) {
 				bodyType = "Best";
 			}
-			else if (StringHelpers.I(value, "html")) {
+			else if (StringHelpers.EqualsIgnoreCase(value, "html")) {
 				bodyType = "HTML";
 			}
 			else {

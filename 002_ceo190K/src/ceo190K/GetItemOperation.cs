@@ -214,7 +214,7 @@ namespace ceo190K
                 // Field names whose last character passes AL.QJ are emitted only when the response
                 // holds a matching Entry Key. Each match gets the next positional index, so with
                 // two matching fields the xpaths end in "[0]" and then "[1]".
-                if (AL.QJ(StringHelpers.V(fieldName, fieldName.Length - 1)))
+                if (AL.QJ(StringHelpers.Substring(fieldName, fieldName.Length - 1)))
                 {
                   if (fullResponse.Contains("Entry Key=\"" + fieldName + "\""))
                   {

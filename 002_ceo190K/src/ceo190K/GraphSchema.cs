@@ -30,7 +30,7 @@ namespace ceo190K {
         output.Ul("other:ExpansionUrl", expansionUrl);
       }
 
-      if (StringHelpers.I(tableName, "EventInstances")) {
+      if (StringHelpers.EqualsIgnoreCase(tableName, "EventInstances")) {
         output.Ul("other:requiredReferenceId", "true");
       }
 

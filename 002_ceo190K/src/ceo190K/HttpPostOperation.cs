@@ -61,7 +61,7 @@ namespace ceo190K {
 							check = !value.StartsWith("file:///");
 							if (!check) {
 								try {
-									client.Q(name, AL.T((IByteSource)new FileByteSource(StringHelpers.V(value, "file:///".Length))));
+									client.Q(name, AL.T((IByteSource)new FileByteSource(StringHelpers.Substring(value, "file:///".Length))));
 								}
 								catch (Exception ) {
 									throw new WrappedOperationException("Unable to open the file.");
@@ -100,7 +100,7 @@ namespace ceo190K {
 				if (!check) {
 					check = !AL.fM(contentType);
 					if (!check) {
-						contentType = GuessContentType(StringHelpers.V(postData, 7));
+						contentType = GuessContentType(StringHelpers.Substring(postData, 7));
 					}
 
 					body.lq(postData);

@@ -535,7 +535,7 @@ namespace ceo190K {
 																		string name = AL.Md(property.nX("PropertyName"));
 																		// These three properties are skipped, so their Value
 																		// column is never filled from the live connection.
-																		condition = StringHelpers.I(name, "RTK") || StringHelpers.I(name, "OAuthClientId") || StringHelpers.I(name, "OAuthClientSecret");
+																		condition = StringHelpers.EqualsIgnoreCase(name, "RTK") || StringHelpers.EqualsIgnoreCase(name, "OAuthClientId") || StringHelpers.EqualsIgnoreCase(name, "OAuthClientSecret");
 																		if (condition)
 																		{
 																			continue;
@@ -2091,7 +2091,7 @@ namespace ceo190K {
 				if (condition)
 				{
 					bool matched = false;
-					condition = StringHelpers.I(op, "LIKE");
+					condition = StringHelpers.EqualsIgnoreCase(op, "LIKE");
 					if (condition)
 					{
 						matched = LikeMatcher.H(cell, AL.MJ(value));
@@ -2101,7 +2101,7 @@ namespace ceo190K {
 						condition = op.Equals("=");
 						if (condition)
 						{
-							matched = StringHelpers.I(cell, value);
+							matched = StringHelpers.EqualsIgnoreCase(cell, value);
 						}
 					}
 					condition = matched;
@@ -2635,7 +2635,7 @@ namespace ceo190K {
 				while (enumerator.MoveNext())
 				{
 					EvdeFen.Sql.SqlColumn column = enumerator.Current;
-					condition = !StringHelpers.I(name, column.GetAlias()) && !StringHelpers.I(name, column.GetColumnName());
+					condition = !StringHelpers.EqualsIgnoreCase(name, column.GetAlias()) && !StringHelpers.EqualsIgnoreCase(name, column.GetColumnName());
 					if (condition)
 					{
 						continue;
@@ -2650,7 +2650,7 @@ namespace ceo190K {
 				enumerator.Dispose();
 			}
 			string value = EvaluateCriteria(statement, columnName, parameters, matchPattern);
-			condition = value == null && !StringHelpers.I(columnName, alias);
+			condition = value == null && !StringHelpers.EqualsIgnoreCase(columnName, alias);
 			string result;
 			if (condition)
 			{

@@ -119,10 +119,10 @@ namespace ceo190K {
                         // trailing slash and becomes "Orders", which is then mapped to the table
                         // name.
                         if (href.LastIndexOf('/') == href.Length - 1) {
-                            href = StringHelpers.V(href, 0, href.Length - 1);
+                            href = StringHelpers.Substring(href, 0, href.Length - 1);
                         }
                         if (href.LastIndexOf('/') > -1 && href.LastIndexOf('/') != href.Length - 1) {
-                            href = StringHelpers.V(href, href.LastIndexOf('/') + 1);
+                            href = StringHelpers.Substring(href, href.LastIndexOf('/') + 1);
                         }
                         hrefTableNames.tk(href, table.GetTableName());
                     }
@@ -572,8 +572,8 @@ namespace ceo190K {
                 if (navProperty.R.IndexOf('.') > 0) {
                     // The navigation type is split at its last dot. "NS.Sub.Order" gives namespace
                     // "NS.Sub" and type "Order". A dot at index 0 does not trigger a split.
-                    schemaNamespace = StringHelpers.V(typeName, 0, typeName.LastIndexOf('.'));
-                    typeName = StringHelpers.V(typeName, typeName.LastIndexOf('.') + 1);
+                    schemaNamespace = StringHelpers.Substring(typeName, 0, typeName.LastIndexOf('.'));
+                    typeName = StringHelpers.Substring(typeName, typeName.LastIndexOf('.') + 1);
                 }
 
                 foreach (EdmSchema root in metadata.U) {
@@ -605,8 +605,8 @@ namespace ceo190K {
                 // Uses the same last-dot split as FindNavigationTarget. The full name,
                 // namespace-qualified name and both schema aliases are tried in that order.
                 if (navProperty.R.IndexOf('.') > 0) {
-                    schemaNamespace = StringHelpers.V(typeName, 0, typeName.LastIndexOf('.'));
-                    typeName = StringHelpers.V(typeName, typeName.LastIndexOf('.') + 1);
+                    schemaNamespace = StringHelpers.Substring(typeName, 0, typeName.LastIndexOf('.'));
+                    typeName = StringHelpers.Substring(typeName, typeName.LastIndexOf('.') + 1);
                 }
 
                 foreach (EdmSchema root in metadata.U) {
@@ -637,7 +637,7 @@ namespace ceo190K {
         private string StripNamespace(string name) {
             string result;
             if (name.IndexOf('.') > 0) {
-                result = StringHelpers.V(name, name.IndexOf('.') + 1);
+                result = StringHelpers.Substring(name, name.IndexOf('.') + 1);
             } else {
                 result = name;
             }

@@ -217,7 +217,7 @@ namespace ceo190K {
                         } else if (other.B.ContainsKey(entitySet.H)) {
                             entityType = other.B.E(entitySet.H);
                         } else if (entitySet.H.StartsWith(other.C + ".")) {
-                            string typeName = StringHelpers.V(entitySet.H, other.C.Length + 1);
+                            string typeName = StringHelpers.Substring(entitySet.H, other.C.Length + 1);
                             if (other.B.Contains(typeName)) {
                                 entityType = other.B.E(typeName);
                             } else if (other.B.Contains(other.I + "." + typeName)) {
@@ -244,7 +244,7 @@ namespace ceo190K {
                 if (dga >= 4d) {
                     string type = navigation.R;
                     if (type.StartsWith("Collection(")) {
-                        navigation.R = StringHelpers.V(type, 11, type.Length - 1);
+                        navigation.R = StringHelpers.Substring(type, 11, type.Length - 1);
                         navigation.C = true;
                     }
                 } else {
@@ -284,7 +284,7 @@ namespace ceo190K {
 
         private string ResolveAlias(string type) {
             if (!AL.fM(type) && !AL.fM(currentSchema.I) && !AL.fM(currentSchema.C) && type.StartsWith(currentSchema.C + ".")) {
-                type = currentSchema.I + "." + StringHelpers.V(type, currentSchema.C.Length + 1);
+                type = currentSchema.I + "." + StringHelpers.Substring(type, currentSchema.C.Length + 1);
             }
             return type;
         }
@@ -523,7 +523,7 @@ namespace ceo190K {
                         currentEntityType.E.tk(column.u, column);
                         string type = column.e;
                         if (column.e.IndexOf("Collection(") == 0) {
-                            type = StringHelpers.V(type, 11, type.Length - 1);
+                            type = StringHelpers.Substring(type, 11, type.Length - 1);
                             column.e = type;
                             column.P = true;
                         }
@@ -642,7 +642,7 @@ namespace ceo190K {
                     }
                 }
                 if (parseError == null) {
-                    currentPath = StringHelpers.V(currentPath, 0, currentPath.LastIndexOf('/'));
+                    currentPath = StringHelpers.Substring(currentPath, 0, currentPath.LastIndexOf('/'));
                 }
                 if (inTransformations) {
                     if (qualifiedName.Equals("PropertyValue")) {
@@ -702,7 +702,7 @@ namespace ceo190K {
             if (colon == -1) {
                 return name;
             }
-            return StringHelpers.V(name, colon + 1);
+            return StringHelpers.Substring(name, colon + 1);
         }
 
         public void gg() {

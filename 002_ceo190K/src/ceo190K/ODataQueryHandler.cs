@@ -74,7 +74,7 @@ namespace ceo190K {
                     hasUrl = parentFiltered = ApplyParentFilter(h, w, table, columns, parser.GetSelect());
                     if (!parentFiltered && !parentIsSingle) {
                         String tableHref = table.GetExtraInfo("other:TableHref");
-                        ddq.PY(StringHelpers.V(tableHref, tableHref.LastIndexOf('/') + 1));
+                        ddq.PY(StringHelpers.Substring(tableHref, tableHref.LastIndexOf('/') + 1));
                         SetParentIds(columns, w);
                     }
                 }
@@ -159,11 +159,11 @@ namespace ceo190K {
                 // start with rabbithole= or cdataoffset= keep their pipes, because there the pipe
                 // separates parts of the token itself.
                 if (!nextRows.StartsWith("rabbithole=") && !nextRows.StartsWith("cdataoffset=") && nextRows.IndexOf("|") > -1) {
-                    pageIndex = AL.Mr(StringHelpers.V(nextRows, 0, nextRows.IndexOf("|")));
-                    nextRows = StringHelpers.V(nextRows, nextRows.IndexOf("|") + 1);
+                    pageIndex = AL.Mr(StringHelpers.Substring(nextRows, 0, nextRows.IndexOf("|")));
+                    nextRows = StringHelpers.Substring(nextRows, nextRows.IndexOf("|") + 1);
                 }
                 if (nextRows.IndexOf("cdataoffset=") > -1)
-                    deb = AL.tm(StringHelpers.V(nextRows, 12), 0);
+                    deb = AL.tm(StringHelpers.Substring(nextRows, 12), 0);
                 else {
                     SetDirectUrl(nextRows);
                     hasUrl = true;
@@ -277,16 +277,16 @@ namespace ceo190K {
                                 // no URL yet or the URL already uses $expand. The parent href, the
                                 // text before the last '/', becomes the table href.
                                 if (!hasUrl || w.nX("url").Contains("$expand=")) {
-                                    ddy = StringHelpers.V(tableHref, tableHref.LastIndexOf('/') + 1);
+                                    ddy = StringHelpers.Substring(tableHref, tableHref.LastIndexOf('/') + 1);
                                     w.yh("pushonnavigation", ddy);
                                 }
                             } else
                                 w.yh("parentType", "navigation_set".Equals(table.GetExtraInfo("other:TableKind")) ? "EntitySet" : "Singleton");
-                            tableHref = StringHelpers.V(tableHref, 0, tableHref.LastIndexOf('/'));
+                            tableHref = StringHelpers.Substring(tableHref, 0, tableHref.LastIndexOf('/'));
                         }
                     } else if (!AL.fM(tableHref)) {
-                        ddy = StringHelpers.V(tableHref, tableHref.LastIndexOf('/') + 1);
-                        tableHref = StringHelpers.V(tableHref, 0, tableHref.LastIndexOf("/"));
+                        ddy = StringHelpers.Substring(tableHref, tableHref.LastIndexOf('/') + 1);
+                        tableHref = StringHelpers.Substring(tableHref, 0, tableHref.LastIndexOf("/"));
                     }
                 }
                 if (AL.fM(tableHref)) {
@@ -371,11 +371,11 @@ namespace ceo190K {
         private String SetDirectUrl(String url) {
             if (url.StartsWith("rabbithole=")) {
                 if (url.IndexOf("|") > -1) {
-                    url = StringHelpers.V(url, 11);
-                    rabbitHole = "rabbithole=" + StringHelpers.V(url, url.IndexOf('|') + 1);
-                    url = StringHelpers.V(url, 0, url.IndexOf('|'));
+                    url = StringHelpers.Substring(url, 11);
+                    rabbitHole = "rabbithole=" + StringHelpers.Substring(url, url.IndexOf('|') + 1);
+                    url = StringHelpers.Substring(url, 0, url.IndexOf('|'));
                 } else
-                    url = StringHelpers.V(url, 11);
+                    url = StringHelpers.Substring(url, 11);
             }
             if (!url.Contains("$expand=")) {
                 w.nP("pushonnavigation");
@@ -425,7 +425,7 @@ namespace ceo190K {
         private bool ApplyParentFilter(OperationContext query, OperationItem parameters, TableInfo table, ColumnInfo[] columns, SqlQueryStatement statement) {
             TypedHashtable<String, ODataColumn> filters = new TypedHashtable<String, ODataColumn>();
             String tableHref = table.GetExtraInfo("other:TableHref");
-            String entitySet = StringHelpers.V(tableHref, tableHref.LastIndexOf('/') + 1);
+            String entitySet = StringHelpers.Substring(tableHref, tableHref.LastIndexOf('/') + 1);
             String parentName = null;
             bool noParentName = AL.fM(table.GetExtraInfo("other:TableParentName"));
             if (!noParentName)
@@ -433,8 +433,8 @@ namespace ceo190K {
             else {
                 // Without an explicit parent name, the segment before the last one of the href is
                 // used. For example, "a/Orders/Lines" gives "Orders".
-                parentName = StringHelpers.V(tableHref, 0, tableHref.LastIndexOf('/'));
-                parentName = StringHelpers.V(parentName, parentName.LastIndexOf('/') + 1);
+                parentName = StringHelpers.Substring(tableHref, 0, tableHref.LastIndexOf('/'));
+                parentName = StringHelpers.Substring(parentName, parentName.LastIndexOf('/') + 1);
             }
             bool resolved = ODataRequestBuilder.N(columns, ddd, filters, statement, AL.tH(table.GetExtraInfo("other:ParentIsSingle"), false));
             if (!resolved) {
@@ -532,7 +532,7 @@ namespace ceo190K {
                         if (result.nc().ContainsKey("meta:nextpage")) {
                             String link = result.nX("meta:nextpage");
                             if (!AL.fM(rabbitHole) && !AL.fM(link))
-                                nextPage = "rabbithole=" + (link.StartsWith("rabbithole=") ? StringHelpers.V(link, 11) : link) + "|" + StringHelpers.V(rabbitHole, 11);
+                                nextPage = "rabbithole=" + (link.StartsWith("rabbithole=") ? StringHelpers.Substring(link, 11) : link) + "|" + StringHelpers.Substring(rabbitHole, 11);
                             else if (!AL.fM(link))
                                 nextPage = link;
                             else if (!AL.fM(rabbitHole))
@@ -577,17 +577,17 @@ namespace ceo190K {
         private static String ResolveUrl(String baseUrl, String link) {
             if (!(link.ToLower().StartsWith("http")) && baseUrl != null) {
                 if (link.IndexOf('/') == 0)
-                    link = StringHelpers.V(link, 1);
+                    link = StringHelpers.Substring(link, 1);
                 String url = (baseUrl.EndsWith("/") ? baseUrl : baseUrl + "/") + link;
                 String basePath = null;
                 if (baseUrl.StartsWith("https"))
-                    basePath = StringHelpers.V(baseUrl, 8);
+                    basePath = StringHelpers.Substring(baseUrl, 8);
                 else
-                    basePath = StringHelpers.V(baseUrl, 7);
+                    basePath = StringHelpers.Substring(baseUrl, 7);
                 if (basePath.IndexOf('/') > -1 && basePath.IndexOf('/') < basePath.Length - 1) {
-                    basePath = StringHelpers.V(basePath, basePath.IndexOf('/') + 1);
+                    basePath = StringHelpers.Substring(basePath, basePath.IndexOf('/') + 1);
                     if (link.StartsWith(basePath))
-                        url = (baseUrl.EndsWith("/") ? baseUrl : baseUrl + "/") + StringHelpers.V(link, basePath.Length);
+                        url = (baseUrl.EndsWith("/") ? baseUrl : baseUrl + "/") + StringHelpers.Substring(link, basePath.Length);
                 }
                 return url;
             } else {

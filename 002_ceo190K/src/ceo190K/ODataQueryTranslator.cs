@@ -377,7 +377,7 @@ namespace ceo190K
                     if (!jQ(column.GetColumnName()) && !unselected.Contains(columnName))
                     {
                         unselected.Add(columnName);
-                        columnName = columnName.IndexOf('.') > 0 ? StringHelpers.V(columnName, 0, columnName.IndexOf('.')) : columnName;
+                        columnName = columnName.IndexOf('.') > 0 ? StringHelpers.Substring(columnName, 0, columnName.IndexOf('.')) : columnName;
                         this.eq(column, columnName, select, selected);
                     }
                 }
@@ -413,7 +413,7 @@ namespace ceo190K
 
                     // Only the top-level property is selected. For example, "Address.City" selects
                     // "Address".
-                    columnName = columnName.IndexOf('.') > 0 ? StringHelpers.V(columnName, 0, columnName.IndexOf('.')) : columnName;
+                    columnName = columnName.IndexOf('.') > 0 ? StringHelpers.Substring(columnName, 0, columnName.IndexOf('.')) : columnName;
                     this.eq(info, columnName, select, selected);
                 }
             }
@@ -1085,7 +1085,7 @@ namespace ceo190K
                         value = leftOperand.C;
                     }
 
-                    if (StringHelpers.I(keyword, "EvdeFen.Filter"))
+                    if (StringHelpers.EqualsIgnoreCase(keyword, "EvdeFen.Filter"))
                     {
                         rawFilter.E(0);
                         rawFilter.lq(value);
@@ -1190,20 +1190,20 @@ namespace ceo190K
                         enumType = leftOperand.DataType;
                         if (enumType.IndexOf('|') > -1)
                         {
-                            enumType = StringHelpers.V(enumType, enumType.LastIndexOf('|') + 1);
+                            enumType = StringHelpers.Substring(enumType, enumType.LastIndexOf('|') + 1);
                         }
 
-                        enumType = StringHelpers.V(enumType, 0, enumType.IndexOf(".Edm."));
+                        enumType = StringHelpers.Substring(enumType, 0, enumType.IndexOf(".Edm."));
                     }
                     else if (rightOperand.D == QueryHelpers.OperandKind.MARK_FIELD && (rightOperand.T != null && AL.tH(rightOperand.T.GetExtraInfo("other:isenumeration"), false)) && ((rightOperand.DataType.IndexOf(".Edm.") > -1)))
                     {
                         enumType = rightOperand.DataType;
                         if (enumType.IndexOf('|') > -1)
                         {
-                            enumType = StringHelpers.V(enumType, enumType.LastIndexOf('|') + 1);
+                            enumType = StringHelpers.Substring(enumType, enumType.LastIndexOf('|') + 1);
                         }
 
-                        enumType = StringHelpers.V(enumType, 0, enumType.IndexOf(".Edm."));
+                        enumType = StringHelpers.Substring(enumType, 0, enumType.IndexOf(".Edm."));
                     }
 
                     string text = "";
@@ -1309,12 +1309,12 @@ namespace ceo190K
                                         string pattern = rightOperand.C;
                                         if (pattern.IndexOf('%') == 0)
                                         {
-                                            pattern = StringHelpers.V(pattern, 1);
+                                            pattern = StringHelpers.Substring(pattern, 1);
                                         }
 
                                         if (pattern.IndexOf('%') == pattern.Length - 1)
                                         {
-                                            pattern = StringHelpers.V(pattern, 0, pattern.Length - 1);
+                                            pattern = StringHelpers.Substring(pattern, 0, pattern.Length - 1);
                                         }
 
                                         rightOperand.C = pattern;
@@ -1420,9 +1420,9 @@ namespace ceo190K
         {
             string result = "";
             string value = pattern.Replace("'", "''");
-            if (value.StartsWith("%") && StringHelpers.V(value, 1).EndsWith("%"))
+            if (value.StartsWith("%") && StringHelpers.Substring(value, 1).EndsWith("%"))
             {
-                value = StringHelpers.V(value, 1, value.Length - 1);
+                value = StringHelpers.Substring(value, 1, value.Length - 1);
                 if (this.odataVersion > 3)
                 {
                     result = "contains(" + column + ",'" + value + "')";
@@ -1434,12 +1434,12 @@ namespace ceo190K
             }
             else if (value.EndsWith("%"))
             {
-                value = StringHelpers.V(value, 0, value.Length - 1);
+                value = StringHelpers.Substring(value, 0, value.Length - 1);
                 result = "startswith(" + column + ", '" + value + "')";
             }
             else if (value.StartsWith("%"))
             {
-                value = StringHelpers.V(value, 1);
+                value = StringHelpers.Substring(value, 1);
                 result = "endswith(" + column + ", '" + value + "')";
             }
             else

@@ -186,7 +186,7 @@ namespace ceo190K {
             string key;
             foreach (string entry in parentIdKeys) {
                 key = entry;
-                parentIds.tk(StringHelpers.V(key, 9), settings.nU(key));
+                parentIds.tk(StringHelpers.Substring(key, 9), settings.nU(key));
             }
             if (!AL.fM(dfv.nU("format"))) {
                 // The format is upper-cased so that the later comparisons with "JSON" and "XML"
@@ -472,10 +472,10 @@ namespace ceo190K {
                 // unset, so the inner branch is never taken as written.
                 if (AL.fM(this.NavigationProperty)) {
                     if (this.parentType.Equals("EntitySet")) {
-                        repeatPaths.Add(StringHelpers.V(resultsPath, 0, resultsPath.Length - 1));
+                        repeatPaths.Add(StringHelpers.Substring(resultsPath, 0, resultsPath.Length - 1));
                         repeatPaths.Add("/json/value" + entityName);
                     } else {
-                        repeatPaths.Add(StringHelpers.V(resultsPath, 0, resultsPath.Length - 1));
+                        repeatPaths.Add(StringHelpers.Substring(resultsPath, 0, resultsPath.Length - 1));
                         repeatPaths.Add("/json" + entityName);
                     }
                     this.AddEntryPaths(map, repeatPaths, subPaths, collectionMap, collections);

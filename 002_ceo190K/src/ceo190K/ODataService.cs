@@ -223,7 +223,7 @@ namespace ceo190K {
                         if(isResource) {
                             parser.Y(parser.I(),parser.dfx);
                             parser.gM();
-                            serviceUrl = StringHelpers.V(serviceUrl,0,serviceUrl.LastIndexOf('/') + 1);
+                            serviceUrl = StringHelpers.Substring(serviceUrl,0,serviceUrl.LastIndexOf('/') + 1);
                             try{
                                 parser.J = serviceUrl;
                                 if(!parser.J.EndsWith("/")) {
@@ -493,7 +493,7 @@ namespace ceo190K {
                             }
                         }
                         if(part.IndexOf("\r\n\r\n") > -1) {
-                            contents.Add(StringHelpers.V(part,part.IndexOf("\r\n\r\n") + 2));
+                            contents.Add(StringHelpers.Substring(part,part.IndexOf("\r\n\r\n") + 2));
                         }
                     }
 
@@ -674,7 +674,7 @@ namespace ceo190K {
                         if(!AL.fM(dfv.nU("expand"))) {
                             expand = dfv.nU("expand");
                             if(expand.StartsWith("Inline")) {
-                                expand = StringHelpers.V(expand,6,expand.Length);
+                                expand = StringHelpers.Substring(expand,6,expand.Length);
                                 expand = AL.Oy(expand,",Inline","");
                             }
                         }
@@ -736,7 +736,7 @@ namespace ceo190K {
                         if(!AL.fM(dfv.nU("customqueryoptions"))) {
                             string options = dfv.nU("customqueryoptions");
                             if(options.StartsWith("&")) {
-                                options = StringHelpers.V(options,1,options.Length - 1);
+                                options = StringHelpers.Substring(options,1,options.Length - 1);
                             }
                             query = query + options;
                         }
@@ -750,7 +750,7 @@ namespace ceo190K {
                         }
 
                         if(query.EndsWith("&")) {
-                            query = StringHelpers.V(query,0,query.Length - 1);
+                            query = StringHelpers.Substring(query,0,query.Length - 1);
                         }
 
                         result = query;
@@ -760,7 +760,7 @@ namespace ceo190K {
                 }
                 private void AddRequestDigest(HttpRequestSettings request, string url) {
                     if(AL.tH(dfv.nU("usesponlineauth"), false) && url.IndexOf("/_api/") > -1) {
-                        url = StringHelpers.V(url,0,url.IndexOf("/_api/") + 6);
+                        url = StringHelpers.Substring(url,0,url.IndexOf("/_api/") + 6);
                         string originalUrl = request.sz();
                         request.lM(url + "contextinfo");
                         HttpExchange contextRequest = new HttpExchange(request);
@@ -791,7 +791,7 @@ namespace ceo190K {
                                 bool lowerCase = AL.tH(dfv.nU("UseLowerCaseForBearerToken"), false);
                                 string authorization = OAuthSigner.V(oauth,"GET",url);
                                 if (lowerCase && authorization.StartsWith("Bearer")) {
-                                    authorization = "b" + StringHelpers.V(authorization,1);
+                                    authorization = "b" + StringHelpers.Substring(authorization,1);
                                 }
                                 request.A("Authorization",authorization);
                             }
@@ -909,7 +909,7 @@ namespace ceo190K {
                                     string lastType = typeParts [ depth - 1 ];
                                     property.f = nameParts [ depth - 1 ];
                                     if(lastType.IndexOf("Edm.") > -1) {
-                                        property.h = StringHelpers.V(lastType,lastType.IndexOf("Edm."));
+                                        property.h = StringHelpers.Substring(lastType,lastType.IndexOf("Edm."));
                                     }else{
                                         property.h = lastType;
                                     }
@@ -920,7 +920,7 @@ namespace ceo190K {
                                     property.k = dfv.Un("propertyvalue",index);
                                 }
                                 property.f = name;
-                                property.h = StringHelpers.V(type,0,type.IndexOf(".Edm."));
+                                property.h = StringHelpers.Substring(type,0,type.IndexOf(".Edm."));
                                 property.S = true;
                                 u.tk(property.f,property);
                             }else{
@@ -977,9 +977,9 @@ namespace ceo190K {
                 public void yf(string version) {
                     if(!AL.fM(version)) {
                         if(version.IndexOf(';') > 0) {
-                            version = StringHelpers.V(version,0,version.IndexOf(';'));
+                            version = StringHelpers.Substring(version,0,version.IndexOf(';'));
                         }
-                        if(StringHelpers.I(version,"auto")) {
+                        if(StringHelpers.EqualsIgnoreCase(version,"auto")) {
                             dga = -1d;
                         }else{
                             dga = AL.P(version,3,CultureInfo.GetCultureInfo("en-US"));

@@ -75,7 +75,7 @@ namespace ceo190K {
 							dfo.N(dfl);
 							check = !isNavigation || !ODataRequestBuilder.N(a.A(), U, new TypedHashtable<string, ODataColumn>(), this.statement, AL.tH(this.j.GetExtraInfo("other:ParentIsSingle"), false));
 							if (!check) {
-								dfo.PY(StringHelpers.V(tableHref, tableHref.LastIndexOf('/') + 1));
+								dfo.PY(StringHelpers.Substring(tableHref, tableHref.LastIndexOf('/') + 1));
 							}
 
 							supported = dfo.Pv(this.statement);

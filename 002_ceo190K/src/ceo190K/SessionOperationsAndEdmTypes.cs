@@ -229,8 +229,8 @@ namespace ceo190K {
       parser = e;
       parser.S(this);
       if (!AL.fM(f)) {
-        requiredHeader = StringHelpers.V(f, 0, f.IndexOf(':'));
-        requiredValue = StringHelpers.V(f, f.IndexOf(':') + 1).Trim();
+        requiredHeader = StringHelpers.Substring(f, 0, f.IndexOf(':'));
+        requiredValue = StringHelpers.Substring(f, f.IndexOf(':') + 1).Trim();
         headerMatched = false;
       }
     }
@@ -271,25 +271,25 @@ namespace ceo190K {
     }
 
     public void M(string name, string value) {
-      if (StringHelpers.I(name, "Content-Type")) {
+      if (StringHelpers.EqualsIgnoreCase(name, "Content-Type")) {
         value = value.ToLower();
         // The check is "> 0", not ">= 0", so a value that begins with "charset=" is ignored.
         // Example: "application/json; charset=utf-8 ;x" gives "utf-8".
         if (value.IndexOf("charset=") > 0) {
-          charset = StringHelpers.V(value, value.IndexOf("charset=") + 8);
+          charset = StringHelpers.Substring(value, value.IndexOf("charset=") + 8);
           // The cut at a space happens before the cut at ';', and a separator at index 0 is not
           // cut. So the charset value must not start with a space or ';'.
           if (charset.IndexOf(' ') > 0) {
-            charset = StringHelpers.V(charset, 0, charset.IndexOf(' '));
+            charset = StringHelpers.Substring(charset, 0, charset.IndexOf(' '));
           }
           if (charset.IndexOf(';') > 0) {
-            charset = StringHelpers.V(charset, 0, charset.IndexOf(';'));
+            charset = StringHelpers.Substring(charset, 0, charset.IndexOf(';'));
           }
         }
         reader.at(charset);
         reader.ai(value);
       }
-      else if (StringHelpers.I(name, "OData-Version") || StringHelpers.I(name, "DataServiceVersion")) {
+      else if (StringHelpers.EqualsIgnoreCase(name, "OData-Version") || StringHelpers.EqualsIgnoreCase(name, "DataServiceVersion")) {
         try {
           reader.aU(value);
         }

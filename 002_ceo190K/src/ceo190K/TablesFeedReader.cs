@@ -352,11 +352,11 @@ namespace ceo190K {
 				SimpleList<OperationItem> rows = reader.Y();
 				currentEntity = new FeedTableEntry();
 				// Without a feed title, the name falls back to the text after the last '/' of J.
-				currentEntity.G = rows.f() == 0 ? StringHelpers.V(J,
+				currentEntity.G = rows.f() == 0 ? StringHelpers.Substring(J,
 					J.LastIndexOf('/') + 1) : rows.FP(0).nX("name");
 				// One trailing slash is dropped so the href matches the form of parsed entity
 				// hrefs for the duplicate check in U().
-				currentEntity.P = J.EndsWith("/") ? StringHelpers.V(J, 0, J.Length - 1) : J;
+				currentEntity.P = J.EndsWith("/") ? StringHelpers.Substring(J, 0, J.Length - 1) : J;
 				currentEntity.O = documentKind == 2 ? "Singleton" : "EntitySet";
 			} else {
 				throw new OperationException("OdataTablesReader", "JSON format is not supported for reading table data from feed.");
@@ -570,7 +570,7 @@ namespace ceo190K {
 				// remove leaf
 				p = !(lastError == null);
 				if (!p) {
-					currentPath = StringHelpers.V(currentPath, 0, currentPath.LastIndexOf('/'));
+					currentPath = StringHelpers.Substring(currentPath, 0, currentPath.LastIndexOf('/'));
 				}
 			} catch (Exception e) {
 				lastError = e;
@@ -652,7 +652,7 @@ namespace ceo190K {
 				// Array items did not add a path segment, so no segment is removed for them.
 				p = lastError != null || name.Equals("");
 				if (!p) {
-					currentPath = StringHelpers.V(currentPath, 0, currentPath.LastIndexOf('/'));
+					currentPath = StringHelpers.Substring(currentPath, 0, currentPath.LastIndexOf('/'));
 				}
 			} catch (Exception e) {
 				lastError = e;
@@ -747,7 +747,7 @@ namespace ceo190K {
 			bool noPrefix = name.IndexOf(':') == -1;
 			if (!noPrefix) {
 				// Keeps only the text after the first colon, e.g. "atom:feed" gives "feed".
-				result = StringHelpers.V(name, name.IndexOf(':') + 1);
+				result = StringHelpers.Substring(name, name.IndexOf(':') + 1);
 			} else {
 				result = name;
 			}

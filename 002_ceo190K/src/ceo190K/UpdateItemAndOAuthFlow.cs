@@ -388,7 +388,7 @@ namespace ceo190K {
             /// The path must have at least two segments, or the index below is out of range.
             /// </summary>
             private string GetParentSegment() {
-                string[] segments = StringHelpers.m(fullPath, "/");
+                string[] segments = StringHelpers.Split(fullPath, "/");
                 string parent = segments[segments.Length - 2];
                 
                 return parent;
@@ -402,9 +402,9 @@ namespace ceo190K {
             public SimpleList<string> o(string path) {
                 var common = new SimpleList<string>();
                 path = AL.Oy(path, "\\", "/");
-                path = StringHelpers.V(path, path.IndexOf("/") + 1);
-                var ownSegments = StringHelpers.m(fullPath, "/");
-                var otherSegments = StringHelpers.m(path, "/");
+                path = StringHelpers.Substring(path, path.IndexOf("/") + 1);
+                var ownSegments = StringHelpers.Split(fullPath, "/");
+                var otherSegments = StringHelpers.Split(path, "/");
                 string[] ownArray = ownSegments;
                 foreach (var own in ownArray) {
                     string[] otherArray = otherSegments;

@@ -228,7 +228,7 @@ namespace ceo190K
 				key = vals[i];
 				if (AL.fM(oOutput.nX(key)) == false)
 				{
-					_oRequest.Ul(StringHelpers.V(key, 4), oOutput.nX(key));
+					_oRequest.Ul(StringHelpers.Substring(key, 4), oOutput.nX(key));
 				}
 			}
 			
@@ -305,7 +305,7 @@ namespace ceo190K
                 // If the statement sets the emailaddress column, use that value as the attendee's new email address
                 foreach (SqlColumn column in O.GetStatement().GetColumns())
                 {
-                    if (StringHelpers.I(column.GetColumnName(), "emailaddress"))
+                    if (StringHelpers.EqualsIgnoreCase(column.GetColumnName(), "emailaddress"))
                     {
                         newEmailAddress = column.GetValueExpr().Evaluate().GetOriginalValue().ToString();
                     }
@@ -313,13 +313,13 @@ namespace ceo190K
 				foreach (ctAttendee a in _aAttendees)
 				{
 					// If this attendee is already in the list 
-					if (StringHelpers.I(r.nX("emailaddress"), a.GetOriginalEmailAddress()))
+					if (StringHelpers.EqualsIgnoreCase(r.nX("emailaddress"), a.GetOriginalEmailAddress()))
 					{
 						found = true;
 						// Update the name
 						a.SetName(r.nX("name"));
 						// Update the email address, if specified
-                        if (!StringHelpers.I(newEmailAddress, ""))
+                        if (!StringHelpers.EqualsIgnoreCase(newEmailAddress, ""))
                         {
                             a.SetEmailAddress(newEmailAddress);
                         }
@@ -358,7 +358,7 @@ namespace ceo190K
 		private SimpleList<ctAttendee> GetAttendees()
 		{
 			// Pick the attendee list that belongs to the table
-			string attendeeType = StringHelpers.I(base.c, "Calendar_RequiredAttendees") ? "RequiredAttendees" : "OptionalAttendees";
+			string attendeeType = StringHelpers.EqualsIgnoreCase(base.c, "Calendar_RequiredAttendees") ? "RequiredAttendees" : "OptionalAttendees";
 			SimpleList<ctAttendee> l = new SimpleList<ctAttendee>();
             // Grab all current attendees... a little convoluted, but if we're updating something else and not the attendees, we need to know which were there before
             OperationItem oHelper = _oRequest.qJ();

@@ -339,8 +339,8 @@ namespace System.Data.CData.OAuthUtilities {
 
 					int lhIndex = LH.IndexOf('=');
 					if(lhIndex != -1) {
-						LHKey = StringHelpers.V(LH, 0, lhIndex);
-						LHValue = StringHelpers.V(LH, lhIndex + 1);
+						LHKey = StringHelpers.Substring(LH, 0, lhIndex);
+						LHValue = StringHelpers.Substring(LH, lhIndex + 1);
 					}
 					else {
 						LHKey = LH;
@@ -349,8 +349,8 @@ namespace System.Data.CData.OAuthUtilities {
 
 					int rhIndex = RH.IndexOf('=');
 					if(rhIndex != -1) {
-						RHKey = StringHelpers.V(RH, 0, rhIndex);
-						RHValue = StringHelpers.V(RH, rhIndex + 1);
+						RHKey = StringHelpers.Substring(RH, 0, rhIndex);
+						RHValue = StringHelpers.Substring(RH, rhIndex + 1);
 					}
 					else {
 						RHKey = RH;
@@ -407,13 +407,13 @@ namespace System.Data.CData.OAuthUtilities {
 			}
 			index += 3;
 
-			string URIScheme = StringHelpers.V(URL, 0, index).ToLower();
+			string URIScheme = StringHelpers.Substring(URL, 0, index).ToLower();
 			if ( (!URIScheme.Equals("http://")) && (!URIScheme.Equals("https://")) ) {
 				throw OAuthErrors.E("OAuthException", "Invalid URL.", new object[0]);
 			}
 			sb.lq(EncodeParam(URIScheme, OauthVersion));
 
-			URL = StringHelpers.V( URL, index );
+			URL = StringHelpers.Substring( URL, index );
 			index = URL.IndexOf('/');
 			if(index < 0){
 				index = URL.IndexOf('?');
@@ -421,18 +421,18 @@ namespace System.Data.CData.OAuthUtilities {
 			if (index < 0){
 				index = URL.Length;
 			}
-			string Hostname = StringHelpers.V(URL, 0, index).ToLower();
+			string Hostname = StringHelpers.Substring(URL, 0, index).ToLower();
 
 			if (Hostname.Length < 1) {
 				throw OAuthErrors.E("OAuthException", "Invalid URL.", new object[0]);
 			}
 
-			URL = (index < URL.Length) ? StringHelpers.V(URL, index) : "";
+			URL = (index < URL.Length) ? StringHelpers.Substring(URL, index) : "";
 			index = Hostname.IndexOf(':');
 			if (index > 0){
-				if ((URIScheme.Equals("http://") && StringHelpers.V(Hostname, (index+1)).Equals("80")) || 
-					(URIScheme.Equals("https://") && StringHelpers.V(Hostname, (index+1)).Equals("443")) ) {
-						Hostname = StringHelpers.V(Hostname, 0, index);
+				if ((URIScheme.Equals("http://") && StringHelpers.Substring(Hostname, (index+1)).Equals("80")) || 
+					(URIScheme.Equals("https://") && StringHelpers.Substring(Hostname, (index+1)).Equals("443")) ) {
+						Hostname = StringHelpers.Substring(Hostname, 0, index);
 				}
 			}
 
@@ -445,8 +445,8 @@ namespace System.Data.CData.OAuthUtilities {
 				if (index < 0){
 					sb.lq(EncodeParam(URL, OauthVersion));
 				}else{
-					sb.lq(EncodeParam(StringHelpers.V(URL, 0, index), OauthVersion));
-					Path = StringHelpers.V(URL, (index+1));
+					sb.lq(EncodeParam(StringHelpers.Substring(URL, 0, index), OauthVersion));
+					Path = StringHelpers.Substring(URL, (index+1));
 				}
 			}
 			sb.lq('&');
@@ -610,7 +610,7 @@ namespace System.Data.CData.OAuthUtilities {
 
 			/*
 			Strip off the last character, then return */
-			return StringHelpers.C(sb, 0, sb.T()-1);
+			return StringHelpers.Substring(sb, 0, sb.T()-1);
 		}
 
 		private void Send2LeggedRequest(string URL, HttpRequestSettings HttpRequestObj, HttpExchange HttpPostData) {
@@ -704,8 +704,8 @@ namespace System.Data.CData.OAuthUtilities {
 					// The '=' must sit neither first nor last. "a=" falls through, giving key "a="
 					// and an empty value, and "=x" gives key "=x".
 					if((temp.IndexOf('=') > 0) && ( temp.IndexOf('=') < (temp.Length - 1) ) ) {
-						String x = StringHelpers.V(temp, 0,temp.IndexOf('='));
-						String y = StringHelpers.V(temp, temp.IndexOf('=')+1);
+						String x = StringHelpers.Substring(temp, 0,temp.IndexOf('='));
+						String y = StringHelpers.Substring(temp, temp.IndexOf('=')+1);
 						TokenKVPairs.Add(x);
 						TokenKVPairs.Add(y);
 					}else {
@@ -929,7 +929,7 @@ namespace System.Data.CData.OAuthUtilities {
 
 				// Drops the trailing '&'. With no parameters, the body is empty.
 				if (sb.T() > 0) {
-					HttpPostData.r(StringHelpers.C(sb, 0, sb.T() - 1));
+					HttpPostData.r(StringHelpers.Substring(sb, 0, sb.T() - 1));
 				}else {
 					HttpPostData.r("");
 				}
