@@ -48,33 +48,33 @@ namespace ceo190K {
 			bool container = kind == akk || kind == Q || children.u() > 0;
 			if (!container) {
 				if (value == null) {
-					builder.lq("null");
+					builder.Append("null");
 				} else if (kind == F) {
 					// A literal list is built with a comma after every entry (GraphSendMailProcedure): the comma before its closing bracket goes.
-					builder.lq(Regex.Replace(value, @",\s*([\]}])\s*$", "$1"));
+					builder.Append(Regex.Replace(value, @",\s*([\]}])\s*$", "$1"));
 				} else {
-					builder.lq("\"").lq(AL.fv(value)).lq("\"");
+					builder.Append("\"").Append(AL.fv(value)).Append("\"");
 				}
 				return;
 			}
 			bool array = kind == Q;
 			string inner = indent + "  ";
-			builder.lq(array ? "[" : "{");
+			builder.Append(array ? "[" : "{");
 			for (int i = 0; i < children.u(); i++) {
 				JsonNode child = Y(i);
-				builder.lq(i > 0 ? "," : "");
+				builder.Append(i > 0 ? "," : "");
 				if (pretty) {
-					builder.lq("\n").lq(inner);
+					builder.Append("\n").Append(inner);
 				}
 				if (!array) {
-					builder.lq("\"").lq(AL.fv(child.T())).lq("\":").lq(pretty ? " " : "");
+					builder.Append("\"").Append(AL.fv(child.T())).Append("\":").Append(pretty ? " " : "");
 				}
 				child.K(inner, builder, pretty);
 			}
 			if (pretty && children.u() > 0) {
-				builder.lq("\n").lq(indent);
+				builder.Append("\n").Append(indent);
 			}
-			builder.lq(array ? "]" : "}");
+			builder.Append(array ? "]" : "}");
 		}
 	}
 }

@@ -33,10 +33,10 @@ namespace ceo190K {
 			if (seen != null) {
 				seen.Add(item);
 			}
-			if (builder.T() > 0) {
-				builder.lq(",");
+			if (builder.Length() > 0) {
+				builder.Append(",");
 			}
-			builder.lq(item);
+			builder.Append(item);
 		}
 
 		/// <summary>The EDM type of a data type.</summary>
@@ -176,7 +176,7 @@ namespace ceo190K {
 			string ns = odataVersion < 4 ? "http://schemas.microsoft.com/ado/2007/08/dataservices" : "http://docs.oasis-open.org/odata/ns";
 			TextBuilder props = new TextBuilder();
 			foreach (ODataColumn property in Ordered(properties, requestType)) {
-				props.lq(Xml(property, indent + "      ", odataVersion, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
+				props.Append(Xml(property, indent + "      ", odataVersion, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
 			}
 			return indent + "<entry xmlns:d=\"" + ns + (odataVersion >= 4 ? "/data" : "") + "\" xmlns:m=\"" + ns + "/metadata\"  xmlns=\"http://www.w3.org/2005/Atom\">\r\n"
 				+ (AL.fM(entry) ? "" : indent + "  <id>" + entry + "</id>\r\n")
@@ -192,15 +192,15 @@ namespace ceo190K {
 		public static string Y(string entry, string metadata, string indent, string schemaNamespace, string entityType, TypedHashtable<string, ODataColumn> properties, double odataVersion, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, bool excludeType, string customDateFormat, string requestType) {
 			TextBuilder props = new TextBuilder();
 			if (!excludeType && !AL.fM(entityType) && odataVersion >= 3) {
-				props.lq(indent + (odataVersion >= 4 ? "  \"@odata.type\": " + Quote("#" + schemaNamespace + "." + entityType) : "  \"odata.type\": " + Quote(schemaNamespace + "." + entityType)));
+				props.Append(indent + (odataVersion >= 4 ? "  \"@odata.type\": " + Quote("#" + schemaNamespace + "." + entityType) : "  \"odata.type\": " + Quote(schemaNamespace + "." + entityType)));
 			}
 			if (!AL.fM(entry)) {
-				props.lq((props.T() > 0 ? "," : "") + "\r\n" + indent + "  \"@odata.id\": " + Quote(entry));
+				props.Append((props.Length() > 0 ? "," : "") + "\r\n" + indent + "  \"@odata.id\": " + Quote(entry));
 			}
 			foreach (ODataColumn property in Ordered(properties, requestType)) {
-				props.lq((props.T() > 0 ? "," : "") + "\r\n").lq(Json(property, indent + "  ", odataVersion, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
+				props.Append((props.Length() > 0 ? "," : "") + "\r\n").Append(Json(property, indent + "  ", odataVersion, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
 			}
-			return "{\r\n" + props + (!AL.fM(metadata) && props.T() > 0 ? ",\r\n" : "") + (metadata ?? "") + "\r\n" + indent + "}";
+			return "{\r\n" + props + (!AL.fM(metadata) && props.Length() > 0 ? ",\r\n" : "") + (metadata ?? "") + "\r\n" + indent + "}";
 		}
 
 		private static List<ODataColumn> Ordered(TypedHashtable<string, ODataColumn> properties, string requestType) {
@@ -236,7 +236,7 @@ namespace ceo190K {
 			if (property.T != null && property.T.Count > 0) {
 				TextBuilder children = new TextBuilder();
 				foreach (object key in property.T.Keys) {
-					children.lq(children.T() > 0 ? ",\r\n" : "").lq(Json(property.T.E((string)key), indent + "  ", version, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
+					children.Append(children.Length() > 0 ? ",\r\n" : "").Append(Json(property.T.E((string)key), indent + "  ", version, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
 				}
 				return name + "{\r\n" + children + "\r\n" + indent + "}";
 			}
@@ -265,7 +265,7 @@ namespace ceo190K {
 			if (property.T != null && property.T.Count > 0) {
 				TextBuilder children = new TextBuilder();
 				foreach (object key in property.T.Keys) {
-					children.lq(Xml(property.T.E((string)key), indent + "  ", version, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
+					children.Append(Xml(property.T.E((string)key), indent + "  ", version, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
 				}
 				return indent + "<d:" + property.f + " m:type=\"" + (version >= 4 ? "#" : "") + type + "\">\r\n" + children + indent + "</d:" + property.f + ">\r\n";
 			}

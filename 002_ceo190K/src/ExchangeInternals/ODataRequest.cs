@@ -120,11 +120,11 @@ namespace ceo190K {
 			foreach (string[] key in keys) {
 				if (key[0].StartsWith("EvdeFen.") || AL.fM(key[2])) continue;
 				string literal = ODataLiterals.H(key[1], key[2], version, "", false, dateFormat, dateTimeFormat, dateTimeOffsetFormat, ddg, true);
-				builder.lq(builder.T() == 0 ? href + "(" : ",");
-				builder.lq(keys.Count > 1 ? AL.ff(key[0]) + "=" + literal : literal);
+				builder.Append(builder.Length() == 0 ? href + "(" : ",");
+				builder.Append(keys.Count > 1 ? AL.ff(key[0]) + "=" + literal : literal);
 			}
-			if (builder.T() > 0) {
-				builder.lq(")");
+			if (builder.Length() > 0) {
+				builder.Append(")");
 			}
 			return builder.ToString();
 		}
@@ -265,13 +265,13 @@ namespace ceo190K {
 					if (!StringHelpers.EqualsIgnoreCase(responseValue, request.nX("odata:header_name#" + h))) continue;
 					string headerValue = request.nX("odata:header_value#" + h);
 					if (AL.fM(headerValue)) {
-						query.E(0);
+						query.SetLength(0);
 						break;
 					}
-					query.lq(query.T() > 0 ? "&" : "").lq(response.nX("responseheader:name#" + r)).lq("=").lq(AL.ff(headerValue));
+					query.Append(query.Length() > 0 ? "&" : "").Append(response.nX("responseheader:name#" + r)).Append("=").Append(AL.ff(headerValue));
 				}
 			}
-			if (query.T() > 0) {
+			if (query.Length() > 0) {
 				url = request.nX("fullurl");
 				string first = response.nX("responseheader:name#1");
 				if (url.Contains(first)) url = StringHelpers.Substring(url, 0, url.IndexOf(first));

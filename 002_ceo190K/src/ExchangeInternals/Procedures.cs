@@ -43,11 +43,11 @@ namespace ceo190K {
 
 		public string c() {
 			TextBuilder info = new TextBuilder();
-			info.lq("<mirorel:info                     desc='Adds an entity to Exchange.'>");
-			info.lq("<input name='*'               desc='Inputs may vary for various operations.' />");
-			info.lq("<output name='ItemId'         desc='The id of the created item.' />");
-			info.lq("<output name='ChangeKey'      desc='The change key of the created item.' />");
-			info.lq("</mirorel:info>");
+			info.Append("<mirorel:info                     desc='Adds an entity to Exchange.'>");
+			info.Append("<input name='*'               desc='Inputs may vary for various operations.' />");
+			info.Append("<output name='ItemId'         desc='The id of the created item.' />");
+			info.Append("<output name='ChangeKey'      desc='The change key of the created item.' />");
+			info.Append("</mirorel:info>");
 			return info.ToString();
 		}
 
@@ -89,10 +89,10 @@ namespace ceo190K {
 
 		public string c() {
 			TextBuilder info = new TextBuilder();
-			info.lq("<mirorel:info                     desc='Deletes an entity from Exchange.'>");
-			info.lq("<input name='*'               desc='Inputs may vary for various operations.' />");
-			info.lq("<output name='@affectedrows'  desc='The number of items deleted.' />");
-			info.lq("</mirorel:info>");
+			info.Append("<mirorel:info                     desc='Deletes an entity from Exchange.'>");
+			info.Append("<input name='*'               desc='Inputs may vary for various operations.' />");
+			info.Append("<output name='@affectedrows'  desc='The number of items deleted.' />");
+			info.Append("</mirorel:info>");
 			return info.ToString();
 		}
 

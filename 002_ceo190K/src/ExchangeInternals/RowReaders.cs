@@ -131,9 +131,9 @@ namespace ceo190K {
 				return;
 			}
 			if (name.Length > 0) {
-				aio.lq("/" + Segment(name));
+				aio.Append("/" + Segment(name));
 			}
-			u.E(0);
+			u.SetLength(0);
 			hasValue = false;
 		}
 
@@ -142,8 +142,8 @@ namespace ceo190K {
 				Capture(text, false);
 				return;
 			}
-			u.E(0);
-			u.lq(text);
+			u.SetLength(0);
+			u.Append(text);
 			hasValue = true;
 		}
 
@@ -175,7 +175,7 @@ namespace ceo190K {
 				hasValue = false;
 			}
 			if (name.Length > 0 && path.Length > 0) {
-				aio.C(path.LastIndexOf('/'), path.Length);
+				aio.Delete(path.LastIndexOf('/'), path.Length);
 			}
 		}
 

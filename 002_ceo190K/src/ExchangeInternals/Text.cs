@@ -7,29 +7,29 @@ using System.Text.RegularExpressions;
 
 namespace ceo190K {
 	/// <summary>
-	/// The part's string builder: lq appends and returns the builder, T is the length, f reads one char.
+	/// The part's string builder: Append appends and returns the builder; Delete and Replace take an end index, not a length.
 	/// </summary>
 	internal class TextBuilder {
 		private readonly StringBuilder text = new StringBuilder();
 		public TextBuilder() { }
 		public TextBuilder(string value) { text.Append(value); }
-		public TextBuilder lq(object value) { text.Append(value); return this; }
+		public TextBuilder Append(object value) { text.Append(value); return this; }
 		/// <summary>Replaces the text.</summary>
 		internal void Set(string value) { text.Clear().Append(value); }
-		public int T() { return text.Length; }
-		public char f(int index) { return text[index]; }
+		public int Length() { return text.Length; }
+		public char CharAt(int index) { return text[index]; }
 		/// <summary>Cuts the text to a length (0 empties it).</summary>
-		public void E(int length) { text.Length = length; }
+		public void SetLength(int length) { text.Length = length; }
 		/// <summary>Inserts text at a place.</summary>
-		public TextBuilder yM(int index, string value) { text.Insert(index, value); return this; }
+		public TextBuilder Insert(int index, string value) { text.Insert(index, value); return this; }
 		/// <summary>The place where the text last holds a value, or -1.</summary>
-		public int N(string value) { return text.ToString().LastIndexOf(value, StringComparison.Ordinal); }
+		public int LastIndexOf(string value) { return text.ToString().LastIndexOf(value, StringComparison.Ordinal); }
 		/// <summary>Removes the characters from begin to end (end excluded).</summary>
-		public TextBuilder C(int begin, int end) { text.Remove(begin, end - begin); return this; }
+		public TextBuilder Delete(int begin, int end) { text.Remove(begin, end - begin); return this; }
 		/// <summary>The place where the text first holds a value, or -1.</summary>
-		public int D(string value) { return text.ToString().IndexOf(value, StringComparison.Ordinal); }
+		public int IndexOf(string value) { return text.ToString().IndexOf(value, StringComparison.Ordinal); }
 		/// <summary>Replaces the characters from begin to end (end excluded) with a value.</summary>
-		public TextBuilder B(int begin, int end, string value) { text.Remove(begin, end - begin).Insert(begin, value); return this; }
+		public TextBuilder Replace(int begin, int end, string value) { text.Remove(begin, end - begin).Insert(begin, value); return this; }
 		public override string ToString() { return text.ToString(); }
 	}
 

@@ -193,9 +193,9 @@ namespace ceo190K
 					if (orderBy.Size() > 0)
 					{
 						SqlOrderSpec sqlOrderSpec = orderBy.Get(0);
-						tP.lq("<m:SortOrder>");
+						tP.Append("<m:SortOrder>");
 						string str = (sqlOrderSpec.GetOrder() == SqlOrderType.ASC) ? "Ascending" : "Descending";
-						tP.lq("<t:FieldOrder Order=\"" + str + "\">");
+						tP.Append("<t:FieldOrder Order=\"" + str + "\">");
 						string resolvedColumnName = sqlOrderSpec.GetResolvedColumnName();
 						string text = "";
 						string text2 = "";
@@ -212,11 +212,11 @@ namespace ceo190K
 						}
 						if (AL.fM(text))
 						{
-							tP.lq("<t:FieldURI FieldURI=\"" + text2 + "\" />");
+							tP.Append("<t:FieldURI FieldURI=\"" + text2 + "\" />");
 						}
 						else
 						{
-							tP.lq(string.Concat(new string[]
+							tP.Append(string.Concat(new string[]
 							{
 								"<t:IndexedFieldURI FieldURI=\"",
 								text2,
@@ -225,8 +225,8 @@ namespace ceo190K
 								"\" />"
 							}));
 						}
-						tP.lq("</t:FieldOrder>");
-						tP.lq("</m:SortOrder>");
+						tP.Append("</t:FieldOrder>");
+						tP.Append("</m:SortOrder>");
 					}
 				}
 			}
@@ -327,9 +327,9 @@ namespace ceo190K
 					}
 				}
 			}
-			output.lq(text);
-			output.lq("|");
-			output.lq(text2);
+			output.Append(text);
+			output.Append("|");
+			output.Append(text2);
 		}
 
 		private bool BuildParentFolderIds(SqlExpression condition, TextBuilder output, SqlCollection<SqlColumn> values)
@@ -384,9 +384,9 @@ namespace ceo190K
 							{
 								if (!AL.fM(output.ToString()))
 								{
-									output.lq(",");
+									output.Append(",");
 								}
-								output.lq(text);
+								output.Append(text);
 								result = true;
 							}
 						}
@@ -415,9 +415,9 @@ namespace ceo190K
 							{
 								if (!AL.fM(output.ToString()))
 								{
-									output.lq(",");
+									output.Append(",");
 								}
-								output.lq(text2);
+								output.Append(text2);
 								result = true;
 								break;
 							}
@@ -448,26 +448,26 @@ namespace ceo190K
 					{
 						if (logicOp == SqlLogicalOperator.Or)
 						{
-							output.lq("<t:Or>");
+							output.Append("<t:Or>");
 						}
 					}
 					else
 					{
-						output.lq("<t:And>");
+						output.Append("<t:And>");
 					}
-					output.lq(tP.ToString());
-					output.lq(tP2.ToString());
+					output.Append(tP.ToString());
+					output.Append(tP2.ToString());
 					SqlLogicalOperator logicOp2 = sqlCondition.GetLogicOp();
 					if (logicOp2 != SqlLogicalOperator.And)
 					{
 						if (logicOp2 == SqlLogicalOperator.Or)
 						{
-							output.lq("</t:Or>");
+							output.Append("</t:Or>");
 						}
 					}
 					else
 					{
-						output.lq("</t:And>");
+						output.Append("</t:And>");
 					}
 					result = true;
 				}
@@ -484,7 +484,7 @@ namespace ceo190K
 					}
 					if (tP3 != null && and)
 					{
-						output.lq(tP3.ToString());
+						output.Append(tP3.ToString());
 						result = true;
 					}
 				}
@@ -632,9 +632,9 @@ namespace ceo190K
 												}
 												if (condition is SqlConditionNot)
 												{
-													output.lq("<t:Not>");
+													output.Append("<t:Not>");
 												}
-												output.lq(string.Concat(new string[]
+												output.Append(string.Concat(new string[]
 												{
 													"<t:",
 													text2,
@@ -646,11 +646,11 @@ namespace ceo190K
 												}));
 												if (AL.fM(text5))
 												{
-													output.lq("<t:FieldURI FieldURI=\"" + text4 + "\" />");
+													output.Append("<t:FieldURI FieldURI=\"" + text4 + "\" />");
 												}
 												else
 												{
-													output.lq(string.Concat(new string[]
+													output.Append(string.Concat(new string[]
 													{
 														"<t:IndexedFieldURI FieldURI=\"",
 														text4,
@@ -659,30 +659,30 @@ namespace ceo190K
 														"\" />"
 													}));
 												}
-												output.lq("<t:Constant Value=\"" + AL.fl(value) + "\" />");
-												output.lq("</t:" + text2 + ">");
+												output.Append("<t:Constant Value=\"" + AL.fl(value) + "\" />");
+												output.Append("</t:" + text2 + ">");
 											}
 										}
 										else
 										{
 											if (condition is SqlConditionNot)
 											{
-												output.lq("<t:Not>");
+												output.Append("<t:Not>");
 											}
 											if (text2.Equals("IN"))
 											{
-												output.lq(this.BuildInRestriction(text, value, text5, text4));
+												output.Append(this.BuildInRestriction(text, value, text5, text4));
 											}
 											else
 											{
-												output.lq("<t:" + text2 + ">");
+												output.Append("<t:" + text2 + ">");
 												if (AL.fM(text5))
 												{
-													output.lq("<t:FieldURI FieldURI=\"" + text4 + "\" />");
+													output.Append("<t:FieldURI FieldURI=\"" + text4 + "\" />");
 												}
 												else
 												{
-													output.lq(string.Concat(new string[]
+													output.Append(string.Concat(new string[]
 													{
 														"<t:IndexedFieldURI FieldURI=\"",
 														text4,
@@ -691,13 +691,13 @@ namespace ceo190K
 														"\" />"
 													}));
 												}
-												output.lq("<t:FieldURIOrConstant><t:Constant Value=\"" + AL.fl(value) + "\" /></t:FieldURIOrConstant>");
-												output.lq("</t:" + text2 + ">");
+												output.Append("<t:FieldURIOrConstant><t:Constant Value=\"" + AL.fl(value) + "\" /></t:FieldURIOrConstant>");
+												output.Append("</t:" + text2 + ">");
 											}
 										}
 										if (condition is SqlConditionNot)
 										{
-											output.lq("</t:Not>");
+											output.Append("</t:Not>");
 										}
 										result = true;
 									}
@@ -764,7 +764,7 @@ namespace ceo190K
 						}
 						else
 						{
-							output.lq(value);
+							output.Append(value);
 							result = true;
 						}
 					}

@@ -603,11 +603,11 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
         if(AL.fM(result.nX(idColumn)) || (limited && remaining--<=0)){
           continue;
         }
-        ids.lq(result.nX(idColumn)).lq(",");
+        ids.Append(result.nX(idColumn)).Append(",");
       }
       // The trailing comma is removed from the joined id list, for example "a,b,".
-      if(ids.T()>0 && ids.f(ids.T()-1)==','){
-        itemids=StringHelpers.Substring(ids,0,ids.T()-1);
+      if(ids.Length()>0 && ids.CharAt(ids.Length()-1)==','){
+        itemids=StringHelpers.Substring(ids,0,ids.Length()-1);
       }
     
     }else{
@@ -619,11 +619,11 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
   
   public string c(){
     TextBuilder info=new TextBuilder();
-    info.lq("<mirorel:info                     desc='Searches for an entity in Exchange given an entity name.'>");
-    info.lq("<input name='*'               desc='Inputs may vary for various operations.' />");
-    info.lq("<output name='id'             desc='Id of the returned entity.' />");
-    info.lq("<output name='*'              desc='Entities may be returned with many values.' />");
-    info.lq("</mirorel:info>");
+    info.Append("<mirorel:info                     desc='Searches for an entity in Exchange given an entity name.'>");
+    info.Append("<input name='*'               desc='Inputs may vary for various operations.' />");
+    info.Append("<output name='id'             desc='Id of the returned entity.' />");
+    info.Append("<output name='*'              desc='Entities may be returned with many values.' />");
+    info.Append("</mirorel:info>");
 
     string description=info.ToString();
 

@@ -62,10 +62,10 @@ internal class ExchangeUpdateProcedure:ExchangeProcedureBase, IOperation,IItemSi
   
   public string c(){
     TextBuilder info=new TextBuilder();
-    info.lq("<mirorel:info                     desc='Updates an entity in Exchange.'>");
-    info.lq("<input name='*'               desc='Inputs may vary for various operations.' />");
-    info.lq("<output name='*'              desc='Entities may be returned with many values.' />");
-    info.lq("</mirorel:info>");
+    info.Append("<mirorel:info                     desc='Updates an entity in Exchange.'>");
+    info.Append("<input name='*'               desc='Inputs may vary for various operations.' />");
+    info.Append("<output name='*'              desc='Entities may be returned with many values.' />");
+    info.Append("</mirorel:info>");
 
     string description=info.ToString();
 

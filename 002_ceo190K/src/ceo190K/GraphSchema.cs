@@ -42,12 +42,12 @@ namespace ceo190K {
     public string c() {
       TextBuilder mirorelEntity = new TextBuilder();
 
-      mirorelEntity.lq("<mirorel:info               desc='Lists the entities in OData.'>");
-      mirorelEntity.lq("<input name='*'         desc='There may be several inputs.' />");
-      mirorelEntity.lq("<output name='name'     desc='The name of the item.' />");
-      mirorelEntity.lq("<output name='href'     desc='The URL to the item.' />");
-      mirorelEntity.lq("<output name='kind'     desc='The kind of item.' />");
-      mirorelEntity.lq("</mirorel:info>");
+      mirorelEntity.Append("<mirorel:info               desc='Lists the entities in OData.'>");
+      mirorelEntity.Append("<input name='*'         desc='There may be several inputs.' />");
+      mirorelEntity.Append("<output name='name'     desc='The name of the item.' />");
+      mirorelEntity.Append("<output name='href'     desc='The URL to the item.' />");
+      mirorelEntity.Append("<output name='kind'     desc='The kind of item.' />");
+      mirorelEntity.Append("</mirorel:info>");
 
       return mirorelEntity.ToString();
     }
@@ -137,11 +137,11 @@ namespace ceo190K {
     public string D(string tableName) {
       TextBuilder mirorelEntity = new TextBuilder();
       if (AL.tS(tableName, "EventInstances")) {
-        mirorelEntity.lq("StartDateTime=");
-        mirorelEntity.lq(ServiceDateTime.p(s.E("start_datetime"), false, true).yj(""));
-        mirorelEntity.lq("&EndDateTime=");
-        mirorelEntity.lq(ServiceDateTime.p(s.E("end_datetime"), false, true).yj(""));
-        mirorelEntity.lq("&");
+        mirorelEntity.Append("StartDateTime=");
+        mirorelEntity.Append(ServiceDateTime.p(s.E("start_datetime"), false, true).yj(""));
+        mirorelEntity.Append("&EndDateTime=");
+        mirorelEntity.Append(ServiceDateTime.p(s.E("end_datetime"), false, true).yj(""));
+        mirorelEntity.Append("&");
       }
 
       return mirorelEntity.ToString();
@@ -406,18 +406,18 @@ namespace ceo190K {
 
           TextBuilder sb = new TextBuilder();
           if (AL.fM(qm.x)) {
-            sb.lq("Select * From Dummy {4}");
+            sb.Append("Select * From Dummy {4}");
           } else if (qm.A != null && AL.fM(i.GetConnectionProperty(qm.A)) == false) {
-            sb.lq("Select * From Dummy WHERE {0}.{1} IN ('").lq(i.GetConnectionProperty(qm.A).Replace("'", "''").Replace("{", "{{").Replace("}", "}}")).lq("')");
+            sb.Append("Select * From Dummy WHERE {0}.{1} IN ('").Append(i.GetConnectionProperty(qm.A).Replace("'", "''").Replace("{", "{{").Replace("}", "}}")).Append("')");
           } else if (qm.i != null && qm.i.Length > 0) {
-            sb.lq("Select * From Dummy WHERE {0}.{1} IN (");
+            sb.Append("Select * From Dummy WHERE {0}.{1} IN (");
             for (int index = 0; index < qm.i.Length; index++) {
-              sb.lq((index == 0 ? "" : ",")).lq("'" + AL.tN(qm.i[index], "").Replace("'", "''").Replace("{", "{{").Replace("}", "}}") + "'");
+              sb.Append((index == 0 ? "" : ",")).Append("'" + AL.tN(qm.i[index], "").Replace("'", "''").Replace("{", "{{").Replace("}", "}}") + "'");
 
             }
-            sb.lq(")");
+            sb.Append(")");
           } else {
-            sb.lq(
+            sb.Append(
               "Select * From Dummy WHERE {0}.{1} IN (SELECT {2}.{3} FROM {2} {4})");
           }
 

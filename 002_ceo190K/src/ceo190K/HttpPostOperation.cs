@@ -79,17 +79,17 @@ namespace ceo190K {
 
 							check = index <= 0;
 							if (!check) {
-								body.lq("&");
+								body.Append("&");
 							}
 
-							body.lq(name);
-							body.lq("=");
+							body.Append(name);
+							body.Append("=");
 							check = AL.fM(version) || !version.Equals("1.0");
 							if (!check) {
-								body.lq(AL.fO(value));
+								body.Append(AL.fO(value));
 							}
 							else {
-								body.lq(AL.ff(value));
+								body.Append(AL.ff(value));
 							}
 						}
 					}
@@ -103,7 +103,7 @@ namespace ceo190K {
 						contentType = GuessContentType(StringHelpers.Substring(postData, 7));
 					}
 
-					body.lq(postData);
+					body.Append(postData);
 				}
 				else {
 					check = !AL.fM(contentType);
@@ -121,19 +121,19 @@ namespace ceo190K {
 					if (!check) {
 						check = AL.fM(version) || !version.Equals("1.0");
 						if (!check) {
-							body.lq(AL.fO(postData));
+							body.Append(AL.fO(postData));
 						}
 						else {
-							body.lq(AL.ff(postData));
+							body.Append(AL.ff(postData));
 						}
 					}
 					else {
-						body.lq(postData);
+						body.Append(postData);
 					}
 				}
 			}
 
-			check = body.T() <= 0;
+			check = body.Length() <= 0;
 			if (!check) {
 				client.r(body.ToString());
 			}
@@ -142,7 +142,7 @@ namespace ceo190K {
 			if (!check) {
 				OAuthRequestSettings oauth = OAuthRequestSettings.js(context);
 				oauth.Pw(contentType);
-				check = body.T() <= 0;
+				check = body.Length() <= 0;
 				if (!check) {
 					oauth.Pt(client.p());
 				}

@@ -346,14 +346,14 @@ namespace ceo190K {
 
 		protected internal void Q(string name) {
 			this.stackTop++;
-			lengthStack[this.stackTop] = U.T();
-			U.lq(name);
+			lengthStack[this.stackTop] = U.Length();
+			U.Append(name);
 		}
 
 		protected internal void T() {
 			// Truncates the path builder back to its length before the last Q, so Q and T calls
 			// must always pair.
-			U.E(lengthStack[this.stackTop]);
+			U.SetLength(lengthStack[this.stackTop]);
 			this.stackTop--;
 		}
 

@@ -2205,12 +2205,12 @@ namespace ceo190K {
 				{
 					// Operators are joined with a comma and a space, unlike the function lists,
 					// which use a bare comma.
-					condition = operators.T() > 0;
+					condition = operators.Length() > 0;
 					if (condition)
 					{
-						operators.lq(", ");
+						operators.Append(", ");
 					}
-					operators.lq(supportedOperator);
+					operators.Append(supportedOperator);
 				}
 			}
 			rows.Add(SqlInfoRow("SUPPORTED_OPERATORS", operators.ToString()));
@@ -2331,9 +2331,9 @@ namespace ceo190K {
 									condition = j != 0;
 									if (condition)
 									{
-										joined.lq(",");
+										joined.Append(",");
 									}
-									joined.lq(items[j]);
+									joined.Append(items[j]);
 								}
 								rows.Add(OptionRow(System.Enum.GetName(typeof(EvdeFen.Sql.DbOptions), option), joined.ToString()));
 							}
@@ -2388,12 +2388,12 @@ namespace ceo190K {
 				foreach (string item in items)
 				{
 					string name = item.Trim();
-					condition = joined.T() > 0;
+					condition = joined.Length() > 0;
 					if (condition)
 					{
-						joined.lq(",");
+						joined.Append(",");
 					}
-					joined.lq(name.ToUpper());
+					joined.Append(name.ToUpper());
 				}
 				return joined.ToString();
 			}
@@ -2413,12 +2413,12 @@ namespace ceo190K {
 				foreach (string item in items)
 				{
 					string name = item.Trim();
-					condition = joined.T() > 0;
+					condition = joined.Length() > 0;
 					if (condition)
 					{
-						joined.lq(",");
+						joined.Append(",");
 					}
-					joined.lq(name.ToUpper());
+					joined.Append(name.ToUpper());
 				}
 				return joined.ToString();
 			}
@@ -2438,12 +2438,12 @@ namespace ceo190K {
 				foreach (string item in items)
 				{
 					string name = item.Trim();
-					condition = joined.T() > 0;
+					condition = joined.Length() > 0;
 					if (condition)
 					{
-						joined.lq(",");
+						joined.Append(",");
 					}
-					joined.lq(name.ToUpper());
+					joined.Append(name.ToUpper());
 				}
 				return joined.ToString();
 			}

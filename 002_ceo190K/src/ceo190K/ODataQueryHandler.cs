@@ -179,12 +179,12 @@ namespace ceo190K {
                 foreach (ColumnInfo column in columns) {
                     String columnName = ODataRequestBuilder.m(column);
                     if (column.GetIsKey() && !columnName.Equals("EvdeFen.Id")) {
-                        if (keyNames.T() > 0) {
-                            keyNames.lq(",");
-                            keyTypes.lq(",");
+                        if (keyNames.Length() > 0) {
+                            keyNames.Append(",");
+                            keyTypes.Append(",");
                         }
-                        keyNames.lq(columnName);
-                        keyTypes.lq(ODataRequestBuilder.Q(column.GetDataType()));
+                        keyNames.Append(columnName);
+                        keyTypes.Append(ODataRequestBuilder.Q(column.GetDataType()));
                         keyColumns.Add(column);
                     }
                 }
@@ -405,7 +405,7 @@ namespace ceo190K {
                         String name = column.GetColumnName();
                         if (!AL.fM(column.GetExtraInfo("other:internalcolumnname")))
                             name = column.GetExtraInfo("other:internalcolumnname");
-                        collections.lq((collections.T() > 0 ? "," : "") + name);
+                        collections.Append((collections.Length() > 0 ? "," : "") + name);
                     }
                 }
                 // Column names containing brackets are recorded with their lowercase form, to be
@@ -568,10 +568,10 @@ namespace ceo190K {
             parts[0] = parts[0].Substring(11);
             TextBuilder result = new TextBuilder();
             foreach (String part in parts) {
-                result.lq(result.T() > 0 ? "|" : "rabbithole=").lq(ResolveUrl(baseUrl, part));
+                result.Append(result.Length() > 0 ? "|" : "rabbithole=").Append(ResolveUrl(baseUrl, part));
             }
-            if (result.D("|") == -1)
-                result.B(0, 11, "");
+            if (result.IndexOf("|") == -1)
+                result.Replace(0, 11, "");
             return result.ToString();
         }
         private static String ResolveUrl(String baseUrl, String link) {

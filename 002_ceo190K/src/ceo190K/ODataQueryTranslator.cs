@@ -329,7 +329,7 @@ namespace ceo190K
             {
                 if (column is SqlWildcardColumn)
                 {
-                    select.E(0);
+                    select.SetLength(0);
                     hasWildcard = true;
                     break;
                 }
@@ -344,12 +344,12 @@ namespace ceo190K
                     // compute entries. For example, "length(Name) as L".
                     if (this.dfc && Y((SqlFormulaColumn)column, this.aggregateFunctions))
                     {
-                        compute.lq(compute.T() > 0 ? ", " : "").lq(this.FormatFunction((SqlFormulaColumn)column)).lq(" as ").lq(column.GetAlias());
+                        compute.Append(compute.Length() > 0 ? ", " : "").Append(this.FormatFunction((SqlFormulaColumn)column)).Append(" as ").Append(column.GetAlias());
                     }
                 }
             }
 
-            if (compute.T() > 0)
+            if (compute.Length() > 0)
             {
                 this.applyParts.Compute = compute.ToString();
             }
@@ -357,14 +357,14 @@ namespace ceo190K
             // A wildcard stops the scan and clears the select text that was built so far.
             if (!this.d.Equals("ExpandAll") && unselected.f() == 0)
             {
-                select.E(0);
+                select.SetLength(0);
                 if (this.d.Equals("UseStar"))
                 {
-                    select.lq("*");
+                    select.Append("*");
                 }
                 else
                 {
-                    this.dev.m.E(0);
+                    this.dev.m.SetLength(0);
                 }
             }
             else if (hasWildcard && this.d.Equals("ExpandAll"))
@@ -430,7 +430,7 @@ namespace ceo190K
             TextBuilder compute = new TextBuilder();
             foreach (SqlColumn column in columns)
             {
-                aggregate.E(0);
+                aggregate.SetLength(0);
                 if (column is SqlGeneralColumn)
                 {
                     continue;
@@ -441,21 +441,21 @@ namespace ceo190K
                 }
                 else if (column is SqlFormulaColumn && this.dfc && Y((SqlFormulaColumn)column, this.aggregateFunctions))
                 {
-                    compute.lq(compute.T() > 0 ? ", " : "").lq(this.FormatFunction((SqlFormulaColumn)column)).lq(" as ").lq(column.GetAlias());
+                    compute.Append(compute.Length() > 0 ? ", " : "").Append(this.FormatFunction((SqlFormulaColumn)column)).Append(" as ").Append(column.GetAlias());
                 }
 
-                if (aggregate.T() > 0)
+                if (aggregate.Length() > 0)
                 {
-                    aggregates.lq(aggregates.T() > 0 ? "," : "").lq(aggregate);
+                    aggregates.Append(aggregates.Length() > 0 ? "," : "").Append(aggregate);
                 }
             }
 
-            if (aggregates.T() > 0)
+            if (aggregates.Length() > 0)
             {
                 this.applyParts.Aggregate = aggregates.ToString();
             }
 
-            if (compute.T() > 0)
+            if (compute.Length() > 0)
             {
                 this.applyParts.Compute = compute.ToString();
             }
@@ -473,11 +473,11 @@ namespace ceo190K
             {
                 if (aggregateName.Equals("$count"))
                 {
-                    aggregate.lq("$count as " + column.GetAlias());
+                    aggregate.Append("$count as " + column.GetAlias());
                 }
                 else
                 {
-                    aggregate.lq(" with " + aggregateName + " as " + column.GetAlias());
+                    aggregate.Append(" with " + aggregateName + " as " + column.GetAlias());
                     if (!aggregateName.Equals("$count"))
                     {
                         foreach (SqlExpression parameter in column.GetParameters())
@@ -500,7 +500,7 @@ namespace ceo190K
             }
             else
             {
-                aggregate.yM(0, FormatFunction(column));
+                aggregate.Insert(0, FormatFunction(column));
             }
         }
 
@@ -510,9 +510,9 @@ namespace ceo190K
         private void InsertAggregateColumn(SqlGeneralColumn column, TextBuilder aggregate)
         {
             string path = GetColumnPath(column, this.C, this.i);
-            if (aggregate.T() > 0)
+            if (aggregate.Length() > 0)
             {
-                aggregate.yM(0, path);
+                aggregate.Insert(0, path);
             }
         }
 
@@ -723,17 +723,17 @@ namespace ceo190K
             if (!AL.fM(this.i))
             {
                 TextBuilder options = new TextBuilder();
-                if (this.dev.m.T() > 0)
+                if (this.dev.m.Length() > 0)
                 {
-                    options.lq("$select=" + this.dev.m);
+                    options.Append("$select=" + this.dev.m);
                 }
 
-                if (this.dev.b.T() > 0)
+                if (this.dev.b.Length() > 0)
                 {
-                    options.lq((options.T() > 0 ? ";" : "") + "$filter=" + this.dev.b);
+                    options.Append((options.Length() > 0 ? ";" : "") + "$filter=" + this.dev.b);
                 }
 
-                expand = this.i + (options.T() > 0 ? "(" + options.ToString() + ")" : "");
+                expand = this.i + (options.Length() > 0 ? "(" + options.ToString() + ")" : "");
             }
 
             return expand;
@@ -769,7 +769,7 @@ namespace ceo190K
 
             string result;
             // A raw EvdeFen.Filter value replaces all built filter text.
-            if (rawFilter.T() > 0)
+            if (rawFilter.Length() > 0)
             {
                 result = rawFilter.ToString();
             }
@@ -840,11 +840,11 @@ namespace ceo190K
                 string separator = "";
                 // The separator is only needed once the left side produced text. When the left
                 // side is empty, the right side is emitted without a leading " and " or " or ".
-                if (logicOp == SqlLogicalOperator.And && left.T() > 1)
+                if (logicOp == SqlLogicalOperator.And && left.Length() > 1)
                 {
                     separator = " and ";
                 }
-                else if (logicOp == SqlLogicalOperator.Or && left.T() > 1)
+                else if (logicOp == SqlLogicalOperator.Or && left.Length() > 1)
                 {
                     separator = " or ";
                     // A key lookup by path is only valid for a pure AND of key equalities. Any OR
@@ -855,14 +855,14 @@ namespace ceo190K
                 TextBuilder right = new TextBuilder();
                 ODataQueryTranslator.CriteriaOutcome rightResult = this.V(right, rawFilter, condition.GetRight(), forExpand, aliases);
                 TextBuilder combined = new TextBuilder();
-                if (leftResult != CriteriaOutcome.skipsql && left.T() > 0)
+                if (leftResult != CriteriaOutcome.skipsql && left.Length() > 0)
                 {
                     // Every piece is capped below 1000 characters. Text that would reach the cap
                     // is dropped and marked as not pushed down, rather than sent as an overlong
                     // request.
-                    if (combined.T() + left.T() < 1000)
+                    if (combined.Length() + left.Length() < 1000)
                     {
-                        combined.lq(left);
+                        combined.Append(left);
                     }
                     else
                     {
@@ -871,16 +871,16 @@ namespace ceo190K
                     }
                 }
 
-                if (rightResult != CriteriaOutcome.skipsql && right.T() > 0)
+                if (rightResult != CriteriaOutcome.skipsql && right.Length() > 0)
                 {
-                    if (combined.T() + right.T() < 1000)
+                    if (combined.Length() + right.Length() < 1000)
                     {
-                        if (combined.T() > 0)
+                        if (combined.Length() > 0)
                         {
-                            combined.lq(separator);
+                            combined.Append(separator);
                         }
 
-                        combined.lq(right);
+                        combined.Append(right);
                     }
                     else
                     {
@@ -894,24 +894,24 @@ namespace ceo190K
                 // every row.
                 if ((leftResult == CriteriaOutcome.skipsql || rightResult == CriteriaOutcome.skipsql) && logicOp == SqlLogicalOperator.Or)
                 {
-                    combined.E(0);
+                    combined.SetLength(0);
                 }
 
                 if ((leftResult == CriteriaOutcome.skipsql || rightResult == CriteriaOutcome.skipsql) && logicOp == SqlLogicalOperator.And)
                 {
-                    if (filter.N("not ") == filter.T() - 4)
+                    if (filter.LastIndexOf("not ") == filter.Length() - 4)
                     {
-                        combined.E(filter.T() - 4);
+                        combined.SetLength(filter.Length() - 4);
                     }
                 }
 
                 // Under AND, a dropped side only widens the result, so the remaining side is still
                 // sent. The final local filtering removes the extra rows.
-                if (combined.T() > 0 && combined.T() + filter.T() < 1000)
+                if (combined.Length() > 0 && combined.Length() + filter.Length() < 1000)
                 {
                     // OR groups are parenthesised so they keep their meaning when joined to
                     // neighbours with " and ".
-                    filter.lq((logicOp == SqlLogicalOperator.Or ? "(" : "") + combined.ToString() + (logicOp == SqlLogicalOperator.Or ? ")" : ""));
+                    filter.Append((logicOp == SqlLogicalOperator.Or ? "(" : "") + combined.ToString() + (logicOp == SqlLogicalOperator.Or ? ")" : ""));
                 }
                 else
                 {
@@ -923,13 +923,13 @@ namespace ceo190K
             {
                 // A negation cannot be expressed as a key path, so the key lookup is turned off.
                 this.keyLookup.KeyValues = null;
-                filter.lq("not ");
+                filter.Append("not ");
                 result = this.V(filter, rawFilter, ((SqlConditionNot)expression).GetCondition(), forExpand, aliases);
                 // The 4 characters removed are exactly "not ", which was appended above. Removing
                 // them keeps a skipped inner condition from leaving a dangling "not ".
                 if (result == CriteriaOutcome.skipsql)
                 {
-                    filter.C(filter.T() - 4, filter.T());
+                    filter.Delete(filter.Length() - 4, filter.Length());
                 }
             }
             else if (expression is SqlFormulaColumn)
@@ -942,7 +942,7 @@ namespace ceo190K
                     TypedOperand operand = this.ResolveFormulaOperand((SqlFormulaColumn)expression, aliases);
                     if (!AL.fM(operand.C))
                     {
-                        filter.lq(operand.C);
+                        filter.Append(operand.C);
                     }
                 }
                 else
@@ -1087,8 +1087,8 @@ namespace ceo190K
 
                     if (StringHelpers.EqualsIgnoreCase(keyword, "EvdeFen.Filter"))
                     {
-                        rawFilter.E(0);
-                        rawFilter.lq(value);
+                        rawFilter.SetLength(0);
+                        rawFilter.Append(value);
                     }
                 }
                 else if (leftOperand.D == QueryHelpers.OperandKind.KEYWORD_TABLE || rightOperand.D == QueryHelpers.OperandKind.KEYWORD_TABLE)
@@ -1229,7 +1229,7 @@ namespace ceo190K
                                 {
                                     string value = values.Current;
                                     string formatted = this.K(value, dataType, (rightOperand.D == QueryHelpers.OperandKind.STRING_CONSTANT) ? enumType : "");
-                                    alternatives.lq(((alternatives.T() > 0) ? " or " : "") + leftOperand.C + " eq " + formatted);
+                                    alternatives.Append(((alternatives.Length() > 0) ? " or " : "") + leftOperand.C + " eq " + formatted);
                                 }
                             }
                             finally
@@ -1241,7 +1241,7 @@ namespace ceo190K
                                 }
                             }
 
-                            if (alternatives.T() > 0)
+                            if (alternatives.Length() > 0)
                             {
                                 if (criteria.GetOperator() == ComparisonType.NOT_IN)
                                 {
@@ -1387,7 +1387,7 @@ namespace ceo190K
                         text = this.i + "/any(" + this.i + ": " + text + ")";
                     }
 
-                    filter.lq(text);
+                    filter.Append(text);
                 }
             }
             else
@@ -1638,12 +1638,12 @@ namespace ceo190K
                 string path = V(expression, columns, quoted, navigationPath);
                 if (!AL.fM(path))
                 {
-                    groupBy.lq((groupBy.T() > 0 ? "," : "")).lq(AL.ff(path));
+                    groupBy.Append((groupBy.Length() > 0 ? "," : "")).Append(AL.ff(path));
                 }
             }
 
             string result;
-            if (groupBy.T() > 0)
+            if (groupBy.Length() > 0)
             {
                 result = "(" + groupBy.ToString() + ")";
             }
@@ -1697,7 +1697,7 @@ namespace ceo190K
                     {
                         j(column, key);
                         aliases.tk(key.ToString(), column.GetAlias());
-                        key.E(0);
+                        key.SetLength(0);
                     }
                 }
 
@@ -1721,7 +1721,7 @@ namespace ceo190K
                 {
                     j(column, key);
                     aliases.tk(key.ToString(), column.GetAlias());
-                    key.E(0);
+                    key.SetLength(0);
                 }
             }
 
@@ -1735,19 +1735,19 @@ namespace ceo190K
         /// </summary>
         public static void j(SqlColumn column, TextBuilder key)
         {
-            key.lq(column.GetColumnName());
+            key.Append(column.GetColumnName());
             if (column is SqlFormulaColumn)
             {
                 foreach (SqlExpression parameter in ((SqlFormulaColumn)column).GetParameters())
                 {
-                    key.lq("_");
+                    key.Append("_");
                     if (parameter is SqlColumn)
                     {
                         j((SqlColumn)parameter, key);
                     }
                     else if (parameter is SqlValueExpression)
                     {
-                        key.lq(((SqlValueExpression)parameter)
+                        key.Append(((SqlValueExpression)parameter)
                             .GetParameterValueAsString());
                     }
                 }
@@ -1777,14 +1777,14 @@ namespace ceo190K
                 throw ODataErrors.V(code, message, arguments);
             }
 
-            builder.lq((!functionName.Equals("expr") ? functionName : "")).lq("(");
+            builder.Append((!functionName.Equals("expr") ? functionName : "")).Append("(");
             // contains and substringof take their arguments in opposite order. When the SQL name
             // differs from the mapped name, the two arguments are swapped.
             if (formula.GetParameters().Size() == 2 && ((functionName.Equals("contains") && AL.tS("substringof", formula
                 .GetColumnName())) || (functionName.Equals("substringof") && AL.tS("contains", formula.GetColumnName()))))
             {
                 this.AppendFunctionArgument(formula.GetParameters().Get(1), parameterTypes[1], builder);
-                builder.lq(", ");
+                builder.Append(", ");
                 this.AppendFunctionArgument(formula.GetParameters().Get(0), parameterTypes[0], builder);
             }
             else if (formula.GetParameters().Size() == 3 && (functionName.Equals("expr")))
@@ -1798,14 +1798,14 @@ namespace ceo190K
                 {
                     if (index > 0)
                     {
-                        builder.lq(", ");
+                        builder.Append(", ");
                     }
 
                     this.AppendFunctionArgument(formula.GetParameters().Get(index), parameterTypes[index], builder);
                 }
             }
 
-            builder.lq(")");
+            builder.Append(")");
             return builder.ToString();
         }
 
@@ -1813,11 +1813,11 @@ namespace ceo190K
         {
             if (argument is SqlFormulaColumn)
             {
-                builder.lq(this.FormatFunction((SqlFormulaColumn)argument));
+                builder.Append(this.FormatFunction((SqlFormulaColumn)argument));
             }
             else if (argument is SqlGeneralColumn)
             {
-                builder.lq(GetColumnPath((SqlGeneralColumn)argument, this.C, this.i));
+                builder.Append(GetColumnPath((SqlGeneralColumn)argument, this.C, this.i));
             }
             else if (argument is SqlValueExpression)
             {
@@ -1826,11 +1826,11 @@ namespace ceo190K
                 if (parameterType.Equals("datatype"))
                 {
                     value = EdmTypes.p(value);
-                    builder.lq(value);
+                    builder.Append(value);
                 }
                 else
                 {
-                    builder.lq(this.K(value, parameterType, ""));
+                    builder.Append(this.K(value, parameterType, ""));
                 }
             }
             else if (argument is SqlCriteria)
@@ -2282,8 +2282,8 @@ namespace ceo190K
         {
             if (!AL.fM(value))
             {
-                builder.lq((builder.T() > 0 ? "/" : "")).lq(name)
-                    .lq("(").lq(value).lq(")");
+                builder.Append((builder.Length() > 0 ? "/" : "")).Append(name)
+                    .Append("(").Append(value).Append(")");
             }
         }
 
@@ -2294,7 +2294,7 @@ namespace ceo190K
             ODataQueryTranslator.OperandType right = this.DescribeOperand(rightOperand, "edm.double");
             this.AlignTypes(left, right);
             this.AppendFunctionArgument(leftOperand, left.DataType, builder);
-            builder.lq(" ").lq(op).lq(" ");
+            builder.Append(" ").Append(op).Append(" ");
             this.AppendFunctionArgument(rightOperand, right.DataType, builder);
         }
 
@@ -2690,7 +2690,7 @@ namespace ceo190K
                     }
 
                     int keyIndex = 0;
-                    keyPath.lq(resourcePath).lq("(");
+                    keyPath.Append(resourcePath).Append("(");
                     KeyCursor iterator = this.KeyValues.I();
                     bool first = true;
                     while (iterator.nM())
@@ -2712,7 +2712,7 @@ namespace ceo190K
                         {
                             if (!sortKeys)
                             {
-                                keyPath.lq((first ? "" : ",")).lq(name).lq("=").lq(ODataLiterals
+                                keyPath.Append((first ? "" : ",")).Append(name).Append("=").Append(ODataLiterals
                                     .H(dataType, this.KeyValues.E(column), version, "", formatFlag, dateFormat, dateTimeFormat, dateTimeOffsetFormat, valueFormat, true));
                             }
                             else
@@ -2722,7 +2722,7 @@ namespace ceo190K
                         }
                         else
                         {
-                            keyPath.lq(ODataLiterals.H(dataType, this.KeyValues.E(column), version, "", formatFlag, dateFormat, dateTimeFormat, dateTimeOffsetFormat, valueFormat, true));
+                            keyPath.Append(ODataLiterals.H(dataType, this.KeyValues.E(column), version, "", formatFlag, dateFormat, dateTimeFormat, dateTimeOffsetFormat, valueFormat, true));
                         }
 
                         first = false;
@@ -2733,11 +2733,11 @@ namespace ceo190K
                         Array.Sort(sortedKeys, StringComparer.Ordinal);
                         for (int index = 0; index < sortedKeys.Length; index++)
                         {
-                            keyPath.lq((index > 0 ? "," : "")).lq(sortedKeys[index]);
+                            keyPath.Append((index > 0 ? "," : "")).Append(sortedKeys[index]);
                         }
                     }
 
-                    keyPath.lq(")");
+                    keyPath.Append(")");
                 }
 
                 return keyPath.ToString();

@@ -748,7 +748,7 @@ namespace ceo190K {
                 while (iterator.nM()) {
                     string name = (string)iterator.nd();
                     // Cookies are joined as "name=value" pairs separated by "; ".
-                    builder.lq((builder.T() > 0 ? "; " : "")).lq(name).lq("=").lq(cookies.p(name));
+                    builder.Append((builder.Length() > 0 ? "; " : "")).Append(name).Append("=").Append(cookies.p(name));
                 }
                 index++;
                 settings.qX().ch("odata:header_name", "cookies", index);
@@ -825,8 +825,8 @@ namespace ceo190K {
         /// the value sits at the new column's position.
         /// </summary>
         public void u() {
-            if (((nextPageBuilder.T() > 0 || NextLink != null) && ail.u() > 0)) {
-                nextPageBuilder.lq((nextPageBuilder.T() > 0 && NextLink != null ? "|" + NextLink : NextLink != null ? NextLink : ""));
+            if (((nextPageBuilder.Length() > 0 || NextLink != null) && ail.u() > 0)) {
+                nextPageBuilder.Append((nextPageBuilder.Length() > 0 && NextLink != null ? "|" + NextLink : NextLink != null ? NextLink : ""));
                 int count = ((ObjectList)ail.x()).u();
                 while (count < aik.o()) {
                     ((ObjectList)ail.x()).Add(null);
@@ -849,7 +849,7 @@ namespace ceo190K {
                 if ((path.Equals("/json/d/__next") || path.Equals("/json/odata.nextLink") || path.Equals("/json/@odata.nextLink"))) {
                     this.NextLink = base.u.ToString();
                 } else {
-                    nextPageBuilder.lq((nextPageBuilder.T() > 0 ? "|" : "rabbithole=")).lq(base.u.ToString());
+                    nextPageBuilder.Append((nextPageBuilder.Length() > 0 ? "|" : "rabbithole=")).Append(base.u.ToString());
                 }
             }
             // Records that the end of an object was seen. gg uses this to decide whether empty

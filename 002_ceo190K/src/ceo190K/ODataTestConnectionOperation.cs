@@ -22,10 +22,10 @@ namespace ceo190K {
 		}
 		public string c() {
 			TextBuilder info = new TextBuilder();
-			info.lq("<mirorel:info                     desc='Test the connection to see if we can communicate with QuickBooks.'>");
-			info.lq("<input name='*'               desc='All inputs are available.' />");
-			info.lq("<output name='success'        desc='Whether the test was successful or not.' />");
-			info.lq("</mirorel:info>");
+			info.Append("<mirorel:info                     desc='Test the connection to see if we can communicate with QuickBooks.'>");
+			info.Append("<input name='*'               desc='All inputs are available.' />");
+			info.Append("<output name='success'        desc='Whether the test was successful or not.' />");
+			info.Append("</mirorel:info>");
 			return info.ToString();
 		}
 		public virtual void Ut(OperationItem response) {

@@ -26,7 +26,7 @@ namespace ceo190K {
 
       for (KeyCursor keys = cookieStore.N(); keys.nM(); ) {
         String key = (String) keys.nd();
-        cookies.lq(((cookies.T() > 0) ? "\r\n" : "")).lq(key + "=" + cookieStore.p(key));
+        cookies.Append(((cookies.Length() > 0) ? "\r\n" : "")).Append(key + "=" + cookieStore.p(key));
       }
       context.Ul("cookies", cookies.ToString());
 

@@ -140,7 +140,7 @@ namespace ceo190K {
 						p = !(feedState == 0);
 						if (!p) {
 							// Only the characters between offset and offset + length are appended.
-							contentBuffer.lq(new string(buffer, offset, length));
+							contentBuffer.Append(new string(buffer, offset, length));
 							xmlParser.Q(buffer, offset, length);
 						} else {
 							// Before a root is seen the chunk is parsed first; it is buffered only
@@ -150,7 +150,7 @@ namespace ceo190K {
 								xmlParser.Q(buffer, offset, length);
 								p = feedState == -1;
 								if (!p) {
-									contentBuffer.lq(new string(buffer, offset, length));
+									contentBuffer.Append(new string(buffer, offset, length));
 								}
 							}
 						}
@@ -175,14 +175,14 @@ namespace ceo190K {
 			string p = "";
 			// Trims anything after the first "</entry>"; the 8 is the length of that tag, so it
 			// stays in the result.
-			int entryEnd = contentBuffer.D("</entry>");
-			bool ax = entryEnd == -1 || contentBuffer.T() <= entryEnd + 8;
+			int entryEnd = contentBuffer.IndexOf("</entry>");
+			bool ax = entryEnd == -1 || contentBuffer.Length() <= entryEnd + 8;
 			if (!ax) {
-				contentBuffer.E(entryEnd + 8);
+				contentBuffer.SetLength(entryEnd + 8);
 			}
 			// When no feed element is buffered, the entry text is wrapped in a feed element so the
 			// result has a single feed root.
-			ax = !(contentBuffer.D("<feed") == -1);
+			ax = !(contentBuffer.IndexOf("<feed") == -1);
 			if (!ax) {
 				p = string.Concat(new string[3] {
 					"<feed>",
@@ -308,7 +308,7 @@ namespace ceo190K {
 							string cookieName = (string)cookieNames.nd();
 							// Cookies are joined as "a=1; b=2", with no separator before the
 							// first.
-							cookieText.lq(cookieText.T() > 0 ? "; " : "").lq(cookieName).lq("=").lq(cookies.p(cookieName));
+							cookieText.Append(cookieText.Length() > 0 ? "; " : "").Append(cookieName).Append("=").Append(cookies.p(cookieName));
 						}
 						position++;
 						SetIndexedValue("odata:header_name", "cookies", position);

@@ -398,8 +398,8 @@ namespace System.Data.CData.OAuthUtilities {
 
 			TextBuilder sb = new TextBuilder();
 
-			sb.lq(HttpMethod.ToUpper());  //needs to be uppercase
-			sb.lq('&');
+			sb.Append(HttpMethod.ToUpper());  //needs to be uppercase
+			sb.Append('&');
 			int index = URL.IndexOf("://");
 			if (index < 0) {
 				URL = "http://" + URL;
@@ -411,7 +411,7 @@ namespace System.Data.CData.OAuthUtilities {
 			if ( (!URIScheme.Equals("http://")) && (!URIScheme.Equals("https://")) ) {
 				throw OAuthErrors.E("OAuthException", "Invalid URL.", new object[0]);
 			}
-			sb.lq(EncodeParam(URIScheme, OauthVersion));
+			sb.Append(EncodeParam(URIScheme, OauthVersion));
 
 			URL = StringHelpers.Substring( URL, index );
 			index = URL.IndexOf('/');
@@ -436,20 +436,20 @@ namespace System.Data.CData.OAuthUtilities {
 				}
 			}
 
-			sb.lq(EncodeParam(Hostname, OauthVersion));
+			sb.Append(EncodeParam(Hostname, OauthVersion));
 			string  Path = "";
 
 			if (URL.Length > 0)
 			{
 				index = URL.IndexOf('?');
 				if (index < 0){
-					sb.lq(EncodeParam(URL, OauthVersion));
+					sb.Append(EncodeParam(URL, OauthVersion));
 				}else{
-					sb.lq(EncodeParam(StringHelpers.Substring(URL, 0, index), OauthVersion));
+					sb.Append(EncodeParam(StringHelpers.Substring(URL, 0, index), OauthVersion));
 					Path = StringHelpers.Substring(URL, (index+1));
 				}
 			}
-			sb.lq('&');
+			sb.Append('&');
 
 			//Create a temporary list to encode
 			ObjectList alEncode = new ObjectList();
@@ -498,12 +498,12 @@ namespace System.Data.CData.OAuthUtilities {
 				for (i=0; i < alEncode.u(); i++) {
 					// '+' is turned into %20 after sorting, so a form-encoded space signs the same
 					// way as a percent-encoded one.
-					tempSB.lq(AL.Oy((string)alEncode.B(i), "+", "%20"));
+					tempSB.Append(AL.Oy((string)alEncode.B(i), "+", "%20"));
 					if (i != (alEncode.u()-1)){
-						tempSB.lq('&');
+						tempSB.Append('&');
 					}
 				}
-				sb.lq(EncodeParam(tempSB.ToString(), OauthVersion));
+				sb.Append(EncodeParam(tempSB.ToString(), OauthVersion));
 			}
 			return sb.ToString();
 		}
@@ -586,7 +586,7 @@ namespace System.Data.CData.OAuthUtilities {
 			
 			if(accesstype==SIG_TYPE_HEADER)
 			{
-				sb.lq("OAuth ");
+				sb.Append("OAuth ");
 			}
 			else if(accesstype==SIG_TYPE_REQUEST)
 			{
@@ -601,16 +601,16 @@ namespace System.Data.CData.OAuthUtilities {
 				OAuthParameter h = (OAuthParameter)m_Hashtable.B(i);
 				if(h.u())
 				{
-					sb.lq(h.W());
-					sb.lq(dbl_q);
-					sb.lq(EncodeParam(h.Q(), OauthVersion));
-					sb.lq(coma);
+					sb.Append(h.W());
+					sb.Append(dbl_q);
+					sb.Append(EncodeParam(h.Q(), OauthVersion));
+					sb.Append(coma);
 				}
 			}
 
 			/*
 			Strip off the last character, then return */
-			return StringHelpers.Substring(sb, 0, sb.T()-1);
+			return StringHelpers.Substring(sb, 0, sb.Length()-1);
 		}
 
 		private void Send2LeggedRequest(string URL, HttpRequestSettings HttpRequestObj, HttpExchange HttpPostData) {
@@ -761,8 +761,8 @@ namespace System.Data.CData.OAuthUtilities {
 				for(int i=0;i< bytes.Length;i++){
 					string conv = bytes[i].ToString("x2");
 					if(conv.Length==1)
-						SB.lq('0');
-					SB.lq(conv);
+						SB.Append('0');
+					SB.Append(conv);
 				}
 				return SB.ToString();
 			}catch(Exception){
@@ -898,8 +898,8 @@ namespace System.Data.CData.OAuthUtilities {
 					if(h.u())
 					{
 						string LHKey = EncodeParam(h.W(), OauthVersion);
-						sb.lq(LHKey);
-						sb.lq('=');
+						sb.Append(LHKey);
+						sb.Append('=');
 						string v; 
 						// ExtraParams is keyed by the encoded name. Its value replaces the stored
 						// one as-is, without encoding, and that key is then not appended a second
@@ -911,8 +911,8 @@ namespace System.Data.CData.OAuthUtilities {
 						else {
 							v = EncodeParam(h.Q(), OauthVersion);
 						}
-						sb.lq(v);
-						sb.lq('&');
+						sb.Append(v);
+						sb.Append('&');
 					}
 				}
 
@@ -920,16 +920,16 @@ namespace System.Data.CData.OAuthUtilities {
 				while( dec.nM() ) {
 					string key = (string)dec.nd();
 					if(!alSkipList.Contains(key)) {
-						sb.lq(key);
-						sb.lq('=');
-						sb.lq(ExtraParams.p(key));
-						sb.lq('&');
+						sb.Append(key);
+						sb.Append('=');
+						sb.Append(ExtraParams.p(key));
+						sb.Append('&');
 					}
 				}
 
 				// Drops the trailing '&'. With no parameters, the body is empty.
-				if (sb.T() > 0) {
-					HttpPostData.r(StringHelpers.Substring(sb, 0, sb.T() - 1));
+				if (sb.Length() > 0) {
+					HttpPostData.r(StringHelpers.Substring(sb, 0, sb.Length() - 1));
 				}else {
 					HttpPostData.r("");
 				}
@@ -955,26 +955,26 @@ namespace System.Data.CData.OAuthUtilities {
 
 			TextBuilder sb = new TextBuilder();
 			if( (AccessType == SIG_TYPE_REQUEST) && !AL.fM(URL)) {
-				sb.lq(URL);
+				sb.Append(URL);
 				// The separator is '?' unless the URL already has a query.
-				sb.lq(URL.IndexOf('?') < 0?'?':'&');
+				sb.Append(URL.IndexOf('?') < 0?'?':'&');
 			}
 			if (OauthVersion==OAUTH_VERSION_1)
 			{
-				sb.lq(BuildAuthorizationString(HttpMethod, URL, AccessType));
+				sb.Append(BuildAuthorizationString(HttpMethod, URL, AccessType));
 			}
 			else if (OauthVersion==OAUTH_VERSION_2)
 			{
 				if( AccessType == SIG_TYPE_REQUEST) {
-					sb.lq("access_token=");
-					sb.lq(EncodeParam(Token, OauthVersion));
+					sb.Append("access_token=");
+					sb.Append(EncodeParam(Token, OauthVersion));
 				}
 				else if(AccessType == SIG_TYPE_HEADER && TokenUseType == 0)
 				{
 					// Bearer mode discards the builder, and the token is sent unencoded.
 					sb = new TextBuilder();
-					sb.lq("Bearer ");
-					sb.lq(Token);
+					sb.Append("Bearer ");
+					sb.Append(Token);
 				}
 			}
 			return sb.ToString(); 
@@ -1016,8 +1016,8 @@ namespace System.Data.CData.OAuthUtilities {
 			}
 
 			TextBuilder authURL = new TextBuilder();
-			authURL.lq(authorizationURL);
-			authURL.lq(authorizationURL.IndexOf('?') < 0?'?':'&');
+			authURL.Append(authorizationURL);
+			authURL.Append(authorizationURL.IndexOf('?') < 0?'?':'&');
 
 			//oAuth 1.0 and 2.0
 			if (extraParams.o() > 0)
@@ -1030,9 +1030,9 @@ namespace System.Data.CData.OAuthUtilities {
 					if((Key.Equals("token") || Key.Equals("oauth_token")) && Value.Equals("fromresponse")) {
 						Value = Token;
 					}
-					authURL.lq(Key + "=");
-					authURL.lq(EncodeParam(Value, OauthVersion));
-					authURL.lq('&');
+					authURL.Append(Key + "=");
+					authURL.Append(EncodeParam(Value, OauthVersion));
+					authURL.Append('&');
 				}
 			}
 			else
@@ -1042,8 +1042,8 @@ namespace System.Data.CData.OAuthUtilities {
 					if (AL.fM(Token)) {
 						throw OAuthErrors.E("OAuthException", "No token specified in Token property.", new object[0]);
 					}
-					authURL.lq( "oauth_token=");
-					authURL.lq(EncodeParam(Token, OauthVersion));
+					authURL.Append( "oauth_token=");
+					authURL.Append(EncodeParam(Token, OauthVersion));
 				}else if(OauthVersion==OAUTH_VERSION_2) {
 					if (AL.fM(ConsumerKey)) {
 						throw OAuthErrors.E("OAuthException", "No client Id specified in ClientId property.", new object[0]);
@@ -1067,10 +1067,10 @@ namespace System.Data.CData.OAuthUtilities {
 						OAuthParameter h = (OAuthParameter)m_Hashtable.B(i);
 						if(h.u())
 						{
-							authURL.lq(EncodeParam(h.W(), OauthVersion));
-							authURL.lq('=');
-							authURL.lq(EncodeParam(h.Q(), OauthVersion));
-							authURL.lq('&');
+							authURL.Append(EncodeParam(h.W(), OauthVersion));
+							authURL.Append('=');
+							authURL.Append(EncodeParam(h.Q(), OauthVersion));
+							authURL.Append('&');
 						}
 					}
 				}
@@ -1078,7 +1078,7 @@ namespace System.Data.CData.OAuthUtilities {
 
 			// Removes the trailing '&', including the one added at 962 when no parameters follow.
 			if (authURL.ToString().EndsWith("&")) {
-				authURL.E(authURL.T() - 1);
+				authURL.SetLength(authURL.Length() - 1);
 			}
 			return authURL.ToString();
 		}
@@ -1094,7 +1094,7 @@ namespace System.Data.CData.OAuthUtilities {
 
 			TextBuilder sb = new TextBuilder();
 			String data = ("grant_type=password&username=" + AL.ff(UN)+"&password=" + AL.ff(PW)+ ( (AL.fM(scope)) ? "" : ("&scope="+AL.ff(scope))));
-			sb.lq(data);
+			sb.Append(data);
 
 			if(UsingBasicAuth) {
 				HttpConfigObj.xS("Basic " + AL.fP(this.ConsumerKey + ":" + this.ConsumerSecret));
@@ -1102,17 +1102,17 @@ namespace System.Data.CData.OAuthUtilities {
 				if(!AL.fM(this.ConsumerKey)) {
 					// client_id and client_secret are encoded like username, password and
 					// scope.
-					sb.lq("&client_id=").lq(AL.ff(this.ConsumerKey));
+					sb.Append("&client_id=").Append(AL.ff(this.ConsumerKey));
 				}
 				if(!AL.fM(this.ConsumerSecret)) {
-					sb.lq("&client_secret=").lq(AL.ff(this.ConsumerSecret));
+					sb.Append("&client_secret=").Append(AL.ff(this.ConsumerSecret));
 				}
 			}
 
 			KeyCursor Iter = extraParams.N();
 			while(Iter.nM()) {
 				String Key = (String)Iter.nd();
-				sb.lq("&" + Key + "=" + AL.ff((string)extraParams.p(Key)));
+				sb.Append("&" + Key + "=" + AL.ff((string)extraParams.p(Key)));
 			}
 			HttpPostData.r(sb.ToString());
 			HttpConfigObj.xi("application/x-www-form-urlencoded");
