@@ -58,24 +58,24 @@ namespace ceo190K {
 	}
 
 	/// <summary>
-	/// The part's typed map over a Hashtable (tk puts, E gets, as its callers use them).
+	/// The part's typed map over a Hashtable (Put puts, Get gets, Take removes a key and returns its value).
 	/// </summary>
 	internal class TypedHashtable<TKey, TValue> : Hashtable {
-		public TValue E(TKey key) {
+		public TValue Get(TKey key) {
 			object value = base[key];
 			return value == null ? default(TValue) : (TValue)value;
 		}
 		/// <summary>Removes a key and returns the value it had.</summary>
-		public TValue o(TKey key) {
-			TValue value = E(key);
+		public TValue Take(TKey key) {
+			TValue value = Get(key);
 			base.Remove(key);
 			return value;
 		}
 		/// <summary>The count of entries.</summary>
-		public int m() { return Count; }
+		public int Size() { return Count; }
 		/// <summary>A cursor over the keys.</summary>
-		public KeyCursor I() { return new KeyCursor(Keys); }
-		public TValue tk(TKey key, TValue value) {
+		public KeyCursor GetKeyCursor() { return new KeyCursor(Keys); }
+		public TValue Put(TKey key, TValue value) {
 			object previous = base[key];
 			base[key] = value;
 			return previous == null ? default(TValue) : (TValue)previous;

@@ -180,7 +180,7 @@ namespace ceo190K {
 		}
 
 		internal static IOperation Procedure(string key) {
-			Type type = ExchangeProviderConfig.I.E(key);
+			Type type = ExchangeProviderConfig.I.Get(key);
 			if (type == null) {
 				throw new OperationException("", XI.u("The operation [{0}] has not been mapped.", key));
 			}

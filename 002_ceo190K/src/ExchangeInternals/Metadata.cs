@@ -382,7 +382,7 @@ namespace ceo190K {
 
 		/// <summary>Whether the table (or, unnamed, the query's one table) has the column.</summary>
 		public bool H(string table, string column) {
-			TableColumns columns = table == null ? null : tables.E(table.ToLower());
+			TableColumns columns = table == null ? null : tables.Get(table.ToLower());
 			if (columns == null) {
 				foreach (DictionaryEntry entry in tables) {
 					columns = (TableColumns)entry.Value;

@@ -206,7 +206,7 @@ namespace ceo190K {
 		private static List<ODataColumn> Ordered(TypedHashtable<string, ODataColumn> properties, string requestType) {
 			List<ODataColumn> list = new List<ODataColumn>();
 			foreach (object key in properties.Keys) {
-				ODataColumn property = properties.E((string)key);
+				ODataColumn property = properties.Get((string)key);
 				if (!(AL.tS(requestType, "update") && property.IsKey)) {
 					list.Add(property);
 				}
@@ -236,7 +236,7 @@ namespace ceo190K {
 			if (property.T != null && property.T.Count > 0) {
 				TextBuilder children = new TextBuilder();
 				foreach (object key in property.T.Keys) {
-					children.Append(children.Length() > 0 ? ",\r\n" : "").Append(Json(property.T.E((string)key), indent + "  ", version, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
+					children.Append(children.Length() > 0 ? ",\r\n" : "").Append(Json(property.T.Get((string)key), indent + "  ", version, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
 				}
 				return name + "{\r\n" + children + "\r\n" + indent + "}";
 			}
@@ -265,7 +265,7 @@ namespace ceo190K {
 			if (property.T != null && property.T.Count > 0) {
 				TextBuilder children = new TextBuilder();
 				foreach (object key in property.T.Keys) {
-					children.Append(Xml(property.T.E((string)key), indent + "  ", version, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
+					children.Append(Xml(property.T.Get((string)key), indent + "  ", version, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
 				}
 				return indent + "<d:" + property.f + " m:type=\"" + (version >= 4 ? "#" : "") + type + "\">\r\n" + children + indent + "</d:" + property.f + ">\r\n";
 			}

@@ -84,7 +84,7 @@ namespace ceo190K {
 	/// <summary>The query slicer of the EWS schema: a Folders query with several ParentFolderId values runs once per value.</summary>
 	internal class EwsQuerySlicer : QuerySlicerBase {
 		public override void gk() {
-			m.tk("folders", new string[] { "ParentFolderId" });
+			m.Put("folders", new string[] { "ParentFolderId" });
 		}
 	}
 
@@ -101,7 +101,7 @@ namespace ceo190K {
 		protected internal virtual string yq() { return ""; }
 
 		protected internal void j(string schema, DbOptionBuilder options) {
-			schemas.tk(schema.ToLower(), options);
+			schemas.Put(schema.ToLower(), options);
 		}
 
 		public IDataConnection GetConnection() { return connection; }
@@ -111,7 +111,7 @@ namespace ceo190K {
 			connection = target;
 			schemas.Clear();
 			Initialize();
-			DbOptionBuilder options = schemas.E(AL.tN(yq(), "").ToLower());
+			DbOptionBuilder options = schemas.Get(AL.tN(yq(), "").ToLower());
 			return options == null ? null : options.Build();
 		}
 	}

@@ -104,7 +104,7 @@ namespace ceo190K {
 			List<string[]> keys = new List<string[]>();
 			if (columns != null) {
 				foreach (object key in columns.Keys) {
-					ODataColumn column = columns.E((string)key);
+					ODataColumn column = columns.Get((string)key);
 					if (!column.IsKey) continue;
 					string name = AL.tN(column.f, column.A);
 					string literal = row == null ? value : AL.tN(row.nX(column.f), row.nX(column.A));
@@ -149,7 +149,7 @@ namespace ceo190K {
 			if (remap && places != null) {
 				foreach (object entry in aliases.Keys) {
 					string key = (string)entry;
-					string alias = aliases.E(key);
+					string alias = aliases.Get(key);
 					if (places.ContainsKey(alias)) continue;
 					foreach (string prefix in new string[] { "content_properties_", "properties_", "d_results_", "value_", "" }) {
 						if (places.ContainsKey(prefix + key)) {
@@ -181,7 +181,7 @@ namespace ceo190K {
 			}
 			if (!(count >= maxRows && maxRows > 0)) {
 				foreach (object key in extras.Keys) {
-					dcy.Ul((string)key, extras.E((string)key));
+					dcy.Ul((string)key, extras.Get((string)key));
 				}
 				if (!AL.fM(nextLink) && hasMore) {
 					dcy.Ul("rows@next", count + "|" + nextLink);
@@ -194,9 +194,9 @@ namespace ceo190K {
 		public virtual TypedHashtable<string, string> o(ColumnInfo[] columns, bool skipEtag) {
 			TypedHashtable<string, string> aliases = new TypedHashtable<string, string>();
 			if (ddb) {
-				aliases.tk("_@etag", "etag");
-				aliases.tk("entry:entry_etag", "etag");
-				aliases.tk("odata.etag", "etag");
+				aliases.Put("_@etag", "etag");
+				aliases.Put("entry:entry_etag", "etag");
+				aliases.Put("odata.etag", "etag");
 			}
 			foreach (ColumnInfo column in columns) {
 				string name = column.GetExtraInfo("other:internalcolumnname");
@@ -205,7 +205,7 @@ namespace ceo190K {
 				if (StringHelpers.EqualsIgnoreCase(name, column.GetColumnName())) continue;
 				name = name.ToLower();
 				if (!skipEtag && ddb && name.IndexOf("etag") == 0) continue;
-				aliases.tk(name, column.GetColumnName().ToLower());
+				aliases.Put(name, column.GetColumnName().ToLower());
 			}
 			return aliases;
 		}
@@ -244,7 +244,7 @@ namespace ceo190K {
 				if (AL.fM(column.GetExtraInfo("other:parententityset")) || !column.GetIsKey()) continue;
 				ODataColumn key = new ODataColumn(column);
 				key.IsKey = true;
-				keys.tk(key.Name, key);
+				keys.Put(key.Name, key);
 				if (AL.fM(QueryHelpers.Tv(statement.GetCriteria(), key.Name))) {
 					if (!supportsExpand) {
 						throw ODataResources.CreateError("ODataQuery", "A value for {0} must be specified in the query.", key.Name);
@@ -302,15 +302,15 @@ namespace ceo190K {
 		/// <summary>The entity type of a name in a schema (by namespace or alias).</summary>
 		public static EdmEntityType Z(EdmSchema schema, string name) {
 			if (schema.B.ContainsKey(name)) {
-				return schema.B.E(name);
+				return schema.B.Get(name);
 			}
 			if (!AL.fM(schema.C) && name.StartsWith(schema.C + ".")) {
 				string shortName = StringHelpers.Substring(name, schema.C.Length + 1);
-				return schema.B.E(schema.I + "." + shortName);
+				return schema.B.Get(schema.I + "." + shortName);
 			}
 			if (!AL.fM(schema.I) && name.StartsWith(schema.I + ".")) {
 				string shortName = StringHelpers.Substring(name, schema.I.Length + 1);
-				return AL.fM(schema.C) ? null : schema.B.E(schema.C + "." + shortName);
+				return AL.fM(schema.C) ? null : schema.B.Get(schema.C + "." + shortName);
 			}
 			return null;
 		}

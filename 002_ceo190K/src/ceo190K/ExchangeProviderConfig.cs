@@ -49,41 +49,41 @@ namespace ceo190K
             /// Setup the DB options
             u(G);
 
-            I.tk("MELMETRO.EXCHANGEADOOPS.SELECT", typeof(ExchangeSelectProcedure));
-            I.tk("MELMETRO.EXCHANGEADOOPS.ADD", typeof(ExchangeInsertProcedure));
-            I.tk("MELMETRO.EXCHANGEADOOPS.UPDATE", typeof(ExchangeUpdateProcedure));
-            I.tk("MELMETRO.EXCHANGEADOOPS.DELETE", typeof(ExchangeDeleteProcedure));
+            I.Put("MELMETRO.EXCHANGEADOOPS.SELECT", typeof(ExchangeSelectProcedure));
+            I.Put("MELMETRO.EXCHANGEADOOPS.ADD", typeof(ExchangeInsertProcedure));
+            I.Put("MELMETRO.EXCHANGEADOOPS.UPDATE", typeof(ExchangeUpdateProcedure));
+            I.Put("MELMETRO.EXCHANGEADOOPS.DELETE", typeof(ExchangeDeleteProcedure));
 
-            I.tk("MELMETRO.EXCHANGEADOOPS.INSERTUPDATEATTENDEES", typeof(OperationEWSAddAttendee));
-            I.tk("MELMETRO.EXCHANGEADOOPS.EXECUTEOPERATION", typeof(ExchangeBaseOperation));
-            I.tk("MELMETRO.EXCHANGEADOOPS.TESTCONNECTION", typeof(ExchangeTestConnectionProcedure));
+            I.Put("MELMETRO.EXCHANGEADOOPS.INSERTUPDATEATTENDEES", typeof(OperationEWSAddAttendee));
+            I.Put("MELMETRO.EXCHANGEADOOPS.EXECUTEOPERATION", typeof(ExchangeBaseOperation));
+            I.Put("MELMETRO.EXCHANGEADOOPS.TESTCONNECTION", typeof(ExchangeTestConnectionProcedure));
 
-            I.tk("MELMETRO.OUTLOOKADOOPS.EXECUTESEARCH", typeof(GraphSearchProcedure));
-            I.tk("MELMETRO.OUTLOOKADOOPS.EXECUTEINSERT", typeof(GraphInsertProcedure));
-            I.tk("MELMETRO.OUTLOOKADOOPS.EXECUTEUPDATE", typeof(GraphUpdateProcedure));
-            I.tk("MELMETRO.OUTLOOKADOOPS.EXECUTEDELETE", typeof(GraphDeleteProcedure));
+            I.Put("MELMETRO.OUTLOOKADOOPS.EXECUTESEARCH", typeof(GraphSearchProcedure));
+            I.Put("MELMETRO.OUTLOOKADOOPS.EXECUTEINSERT", typeof(GraphInsertProcedure));
+            I.Put("MELMETRO.OUTLOOKADOOPS.EXECUTEUPDATE", typeof(GraphUpdateProcedure));
+            I.Put("MELMETRO.OUTLOOKADOOPS.EXECUTEDELETE", typeof(GraphDeleteProcedure));
 
-            I.tk("MELMETRO.OUTLOOKADOOPS.LISTTABLES", typeof(GraphListTablesProcedure));
-            I.tk("MELMETRO.OUTLOOKADOOPS.LISTCOLUMNS", typeof(GraphListColumnsProcedure));
-            I.tk("MELMETRO.OUTLOOKADOOPS.LISTVIEWS", typeof(GraphListViewsProcedure));
+            I.Put("MELMETRO.OUTLOOKADOOPS.LISTTABLES", typeof(GraphListTablesProcedure));
+            I.Put("MELMETRO.OUTLOOKADOOPS.LISTCOLUMNS", typeof(GraphListColumnsProcedure));
+            I.Put("MELMETRO.OUTLOOKADOOPS.LISTVIEWS", typeof(GraphListViewsProcedure));
 
-            I.tk("MELMETRO.OUTLOOKADOOPS.GETOAUTHACCESSTOKEN", typeof(GraphGetOAuthAccessTokenProcedure));
-            I.tk("MELMETRO.OUTLOOKADOOPS.GETOAUTHAUTHORIZATIONURL", typeof(GraphGetOAuthAuthorizationUrlProcedure));
-            I.tk("MELMETRO.OUTLOOLADOOPS.GETADMINOAUTHAUTHORIZATIONURL", typeof(GraphGetAdminOAuthAuthorizationUrlProcedure));
+            I.Put("MELMETRO.OUTLOOKADOOPS.GETOAUTHACCESSTOKEN", typeof(GraphGetOAuthAccessTokenProcedure));
+            I.Put("MELMETRO.OUTLOOKADOOPS.GETOAUTHAUTHORIZATIONURL", typeof(GraphGetOAuthAuthorizationUrlProcedure));
+            I.Put("MELMETRO.OUTLOOLADOOPS.GETADMINOAUTHAUTHORIZATIONURL", typeof(GraphGetAdminOAuthAuthorizationUrlProcedure));
 
 #if CREATESCHEMA // Xg, which writes a table's schema file, is not in the first commit
-            I.tk("MELMETRO.COREOPS.CREATESCHEMA", typeof(Xg));
+            I.Put("MELMETRO.COREOPS.CREATESCHEMA", typeof(Xg));
 #endif
-            I.tk("MELMETRO.OUTLOOKADOOPS.ADDATTACHMENTS", typeof(GraphAddAttachmentsProcedure));
-            I.tk("MELMETRO.OUTLOOKADOOPS.DISMISSEVENTREMINDER", typeof(GraphDismissEventReminderProcedure));
-            I.tk("MELMETRO.OUTLOOKADOOPS.DOWNLOADATTACHMENTS", typeof(GraphDownloadAttachmentsProcedure));
-            I.tk("MELMETRO.OUTLOOKADOOPS.FORWARDMAIL", typeof(GraphForwardMailProcedure));
-            I.tk("MELMETRO.OUTLOOKADOOPS.MOVEMAIL", typeof(GraphMoveMailProcedure));
-            I.tk("MELMETRO.OUTLOOKADOOPS.REPLYTOMESSAGE", typeof(GraphReplyToMessageProcedure));
-            I.tk("MELMETRO.OUTLOOKADOOPS.RESPONDTOEVENT", typeof(GraphRespondToEventProcedure));
-            I.tk("MELMETRO.OUTLOOKADOOPS.SENDMAIL", typeof(GraphSendMailProcedure));
-            I.tk("MELMETRO.OUTLOOKADOOPS.SNOOZEEVENTREMINDER", typeof(GraphSnoozeEventReminderProcedure));
-            I.tk("MELMETRO.OUTLOOKADOOPS.TESTCONNECTION", typeof(GraphTestConnectionProcedure));
+            I.Put("MELMETRO.OUTLOOKADOOPS.ADDATTACHMENTS", typeof(GraphAddAttachmentsProcedure));
+            I.Put("MELMETRO.OUTLOOKADOOPS.DISMISSEVENTREMINDER", typeof(GraphDismissEventReminderProcedure));
+            I.Put("MELMETRO.OUTLOOKADOOPS.DOWNLOADATTACHMENTS", typeof(GraphDownloadAttachmentsProcedure));
+            I.Put("MELMETRO.OUTLOOKADOOPS.FORWARDMAIL", typeof(GraphForwardMailProcedure));
+            I.Put("MELMETRO.OUTLOOKADOOPS.MOVEMAIL", typeof(GraphMoveMailProcedure));
+            I.Put("MELMETRO.OUTLOOKADOOPS.REPLYTOMESSAGE", typeof(GraphReplyToMessageProcedure));
+            I.Put("MELMETRO.OUTLOOKADOOPS.RESPONDTOEVENT", typeof(GraphRespondToEventProcedure));
+            I.Put("MELMETRO.OUTLOOKADOOPS.SENDMAIL", typeof(GraphSendMailProcedure));
+            I.Put("MELMETRO.OUTLOOKADOOPS.SNOOZEEVENTREMINDER", typeof(GraphSnoozeEventReminderProcedure));
+            I.Put("MELMETRO.OUTLOOKADOOPS.TESTCONNECTION", typeof(GraphTestConnectionProcedure));
         }
 
         /// <summary>

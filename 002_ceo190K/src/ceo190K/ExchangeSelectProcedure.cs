@@ -181,7 +181,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
             r.yh("fieldindex#",val_index);
             // The xpath index key keeps the literal {rec_type} placeholder, so all the type copies
             // collapse into a single index entry.
-            xpathIndex.tk(val_xpath.Replace("{key}","/"+val_index).ToLower(),val_column.ToLower());
+            xpathIndex.Put(val_xpath.Replace("{key}","/"+val_index).ToLower(),val_column.ToLower());
               
 				}
 			}else if(val_xpath.IndexOf("{rec_dur}")>-1){//special case that returns multiple columns for one recType has been passed
@@ -195,7 +195,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
             r.yh("fieldotherxpath#",val_xpath.Replace("{rec_dur}",recDur));
             r.yh("fielduri#",val_uri);
             r.yh("fieldindex#",val_index);
-            xpathIndex.tk(val_xpath.Replace("{key}","/"+val_index).ToLower(),val_column.ToLower());
+            xpathIndex.Put(val_xpath.Replace("{key}","/"+val_index).ToLower(),val_column.ToLower());
 			  }
 			
 			}else{
@@ -203,7 +203,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
         r.yh("fieldotherxpath#",val_xpath);
         r.yh("fielduri#",val_uri);
         r.yh("fieldindex#",val_index);
-        xpathIndex.tk(val_xpath.Replace("{key}","/"+val_index).ToLower(),val_column.ToLower());
+        xpathIndex.Put(val_xpath.Replace("{key}","/"+val_index).ToLower(),val_column.ToLower());
 			}
 			}
     }
@@ -561,7 +561,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     }else{
       // The column is found through xpathIndex and then columnNames, so the key must match one
       // that was registered in R().
-      return (string)columnNames.p(xpathIndex.E(key));
+      return (string)columnNames.p(xpathIndex.Get(key));
     }
   
   }

@@ -125,11 +125,11 @@ namespace ceo190K {
     }
     public string V(string tableName) {
       if (AL.tS(tableName, "EventInstances") && s.ContainsKey("eventid")) {
-        return s.E("eventid");
+        return s.Get("eventid");
       }
 
       if (s.ContainsKey("id")) {
-        return s.E("id");
+        return s.Get("id");
       }
 
       return null;
@@ -138,9 +138,9 @@ namespace ceo190K {
       TextBuilder mirorelEntity = new TextBuilder();
       if (AL.tS(tableName, "EventInstances")) {
         mirorelEntity.Append("StartDateTime=");
-        mirorelEntity.Append(ServiceDateTime.p(s.E("start_datetime"), false, true).yj(""));
+        mirorelEntity.Append(ServiceDateTime.p(s.Get("start_datetime"), false, true).yj(""));
         mirorelEntity.Append("&EndDateTime=");
-        mirorelEntity.Append(ServiceDateTime.p(s.E("end_datetime"), false, true).yj(""));
+        mirorelEntity.Append(ServiceDateTime.p(s.Get("end_datetime"), false, true).yj(""));
         mirorelEntity.Append("&");
       }
 
@@ -159,13 +159,13 @@ namespace ceo190K {
             && sqlCriteria.GetRight() is EvdeFen.Sql.SqlValueExpression) {
           string v = ((EvdeFen.Sql.SqlValueExpression)sqlCriteria.GetRight()).Evaluate().GetValueAsString(null);
           if (v != null) {
-            s.tk(((EvdeFen.Sql.SqlGeneralColumn)sqlCriteria.GetLeft()).GetColumnName().ToLower(), v);
+            s.Put(((EvdeFen.Sql.SqlGeneralColumn)sqlCriteria.GetLeft()).GetColumnName().ToLower(), v);
           }
         } else if (sqlCriteria.GetRight() is EvdeFen.Sql.SqlGeneralColumn
             && sqlCriteria.GetLeft() is EvdeFen.Sql.SqlValueExpression) {
           string v = ((EvdeFen.Sql.SqlValueExpression)sqlCriteria.GetLeft()).Evaluate().GetValueAsString(null);
           if (v != null) {
-            s.tk(((EvdeFen.Sql.SqlGeneralColumn)sqlCriteria.GetRight()).GetColumnName().ToLower(), v);
+            s.Put(((EvdeFen.Sql.SqlGeneralColumn)sqlCriteria.GetRight()).GetColumnName().ToLower(), v);
           }
         }
       }
@@ -465,7 +465,7 @@ namespace ceo190K {
               filter.j(value.Evaluate().GetValueAsString(null));
               filter.H(column.GetTable());
               filter.S(comparison);
-              dke.tk(filter.Y().ToLower(), filter);
+              dke.Put(filter.Y().ToLower(), filter);
             }
           }
         }
@@ -476,7 +476,7 @@ namespace ceo190K {
       return comparison == EvdeFen.Sql.ComparisonType.EQUAL || comparison == EvdeFen.Sql.ComparisonType.IN;
     }
     private bool IsFilteredFor(string alias, string columnName) {
-      ColumnCondition theColumn = dke.E(AL.tN(columnName, "").ToLower());
+      ColumnCondition theColumn = dke.Get(AL.tN(columnName, "").ToLower());
       bool theResult;
 
       if (theColumn == null) {
@@ -584,14 +584,14 @@ namespace ceo190K {
 
     protected internal GraphResources() {
       translations = new TypedHashtable<string, string>();
-      translations.tk("Column {0} is required", "");
-      translations.tk("Operator {0} not supported", "");
+      translations.Put("Column {0} is required", "");
+      translations.Put("Operator {0} not supported", "");
     }
     public string v(string language, string message) {
       string result = message;
 
       if (language.Equals(MessageLanguage.asi)) {
-        string theReplace = translations.E(message);
+        string theReplace = translations.Get(message);
         if (AL.fM(theReplace) == false) {
           result = theReplace;
         }
@@ -691,7 +691,7 @@ namespace ceo190K {
 
         if (criteria != null) {
           //there may be several assignable fields
-          string[] arrayOfStrings = m.E(i);
+          string[] arrayOfStrings = m.Get(i);
 
           for (int index = 0; index < arrayOfStrings.Length; index++) {
             //loop .. for each column to assign
@@ -746,12 +746,12 @@ namespace ceo190K {
 
   internal class GraphQuerySlicer : QuerySlicerBase {
     public override void gk() {
-      m.tk("events", new string[]{"calendarId"});
-      m.tk("calendars", new string[] {"calendarGroupId"});
-      m.tk("messages", new string[] {"parentFolderId"});
+      m.Put("events", new string[]{"calendarId"});
+      m.Put("calendars", new string[] {"calendarGroupId"});
+      m.Put("messages", new string[] {"parentFolderId"});
 
-      m.tk("messageattachments", new string[] {"messageId"});
-      m.tk("eventattachments", new string[] {"eventId"});
+      m.Put("messageattachments", new string[] {"messageId"});
+      m.Put("eventattachments", new string[] {"eventId"});
     }
   }
   internal class GraphReplyToMessageProcedure : GraphJsonProcedure {

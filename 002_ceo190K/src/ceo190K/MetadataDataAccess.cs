@@ -321,7 +321,7 @@ namespace ceo190K {
 				if (condition)
 				{
 					// The metadata is keyed by the lower-cased table name as written in the query.
-					tableMetadata.tk(select.GetTableName().ToLower(), new TableColumns(columns));
+					tableMetadata.Put(select.GetTableName().ToLower(), new TableColumns(columns));
 				}
 				ColumnResolver resolver = new ColumnResolver(this.dataConnection);
 				resolver.m(parser, tableMetadata);

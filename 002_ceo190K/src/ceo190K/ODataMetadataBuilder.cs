@@ -77,7 +77,7 @@ namespace ceo190K {
                 foreach (TableInfo table in tables) {
                     // Only tables whose real name differs from their listed name are remapped.
                     if (!AL.fM(table.GetExtraInfo("other:TableRealName")) && !AL.tS(table.GetExtraInfo("other:TableRealName"), table.GetTableName())) {
-                        realTableNames.tk(table.GetExtraInfo("other:TableRealName"), table.GetTableName());
+                        realTableNames.Put(table.GetExtraInfo("other:TableRealName"), table.GetTableName());
                     }
                 }
             } catch (Exception) {
@@ -124,7 +124,7 @@ namespace ceo190K {
                         if (href.LastIndexOf('/') > -1 && href.LastIndexOf('/') != href.Length - 1) {
                             href = StringHelpers.Substring(href, href.LastIndexOf('/') + 1);
                         }
-                        hrefTableNames.tk(href, table.GetTableName());
+                        hrefTableNames.Put(href, table.GetTableName());
                     }
                 }
             } catch (Exception ex) {
@@ -164,9 +164,9 @@ namespace ceo190K {
             foreach (EdmSchema root in metadata.U) {
                 EdmEntityType entity = null;
                 if (root.B.ContainsKey(entityType)) {
-                    entity = root.B.E(entityType);
+                    entity = root.B.Get(entityType);
                 } else if (root.B.ContainsKey(root.I + "." + entityType)) {
-                    entity = root.B.E(root.I + "." + entityType);
+                    entity = root.B.Get(root.I + "." + entityType);
                 }
                 if (entity != null) {
                     if (dda) {
@@ -311,7 +311,7 @@ namespace ceo190K {
             if (!AL.fM(parentEntity.k)) {
                 foreach (EdmSchema root in metadata.U) {
                     if (root.B.ContainsKey(parentEntity.k)) {
-                        AddParentKeyColumns(metadata, parentTable, target, viewName, columns, root.B.E(parentEntity.k));
+                        AddParentKeyColumns(metadata, parentTable, target, viewName, columns, root.B.Get(parentEntity.k));
                         break;
                     }
                 }
@@ -341,14 +341,14 @@ namespace ceo190K {
         }
 
         private void CopyExtraProperties(ODataColumn column, TypedHashtable<string, string> properties) {
-            KeyCursor keys = properties.I();
+            KeyCursor keys = properties.GetKeyCursor();
             while (keys.nM()) {
                 if (column.dgm == null) {
                     column.dgm = new TypedHashtable<string, string>();
                 }
 
                 string key = (string)keys.nd();
-                column.dgm.tk(key, properties.E(key));
+                column.dgm.Put(key, properties.Get(key));
             }
         }
 
@@ -376,7 +376,7 @@ namespace ceo190K {
                 // Each top-level property gets its own map, so the same complex type still expands
                 // under different properties.
                 if (expandComplex && !visited.ContainsKey(complexTypeName)) {
-                    visited.tk(complexTypeName, true);
+                    visited.Put(complexTypeName, true);
 
                     foreach (EdmProperty child in property.t.R) {
                         // Each nesting level adds "name." to the prefix and "type|" to the type
@@ -469,7 +469,7 @@ namespace ceo190K {
                             // does not run at all when no association end matched.
                             for (int k = 0; k < metadata.U.V() && targetSet == null && targetType != null; k++) {
                                 if (metadata.U.H(k).Y.ContainsKey(targetType)) {
-                                    targetSet = metadata.U.H(k).Y.E(targetType).K;
+                                    targetSet = metadata.U.H(k).Y.Get(targetType).K;
                                     break;
                                 }
                             }
@@ -540,7 +540,7 @@ namespace ceo190K {
             // When the navigation property has no entity set, the set bound on the link is used.
             // Only a non-empty value from the link counts as exposed.
             if (AL.fM(column.P) && link != null && link.d.ContainsKey(navProperty.P)) {
-                column.P = link.d.E(navProperty.P);
+                column.P = link.d.Get(navProperty.P);
                 if (!AL.fM(column.P)) {
                     isExposed = true;
                 }
@@ -579,15 +579,15 @@ namespace ceo190K {
                 foreach (EdmSchema root in metadata.U) {
                     if (root.I.Equals(schemaNamespace) || root.C.Equals(schemaNamespace)) {
                         if (root.Y.ContainsKey(typeName)) {
-                            target = root.Y.E(typeName);
+                            target = root.Y.Get(typeName);
                         } else if (root.Y.ContainsKey(root.I + "." + typeName)) {
-                            target = root.Y.E(root.I + "." + typeName);
+                            target = root.Y.Get(root.I + "." + typeName);
                         } else if (root.Y.ContainsKey(root.C + "." + typeName)) {
-                            target = root.Y.E(root.C + "." + typeName);
+                            target = root.Y.Get(root.C + "." + typeName);
                         }
                     } else {
                         if (root.Y.ContainsKey(schemaNamespace + "." + typeName)) {
-                            target = root.Y.E(schemaNamespace + "." + typeName);
+                            target = root.Y.Get(schemaNamespace + "." + typeName);
                         }
                     }
                     if (target != null) {
@@ -612,16 +612,16 @@ namespace ceo190K {
                 foreach (EdmSchema root in metadata.U) {
                     if (root.I.Equals(schemaNamespace) || root.C.Equals(schemaNamespace)) {
                         if (root.B.ContainsKey(navProperty.R)) {
-                            entity = root.B.E(navProperty.R);
+                            entity = root.B.Get(navProperty.R);
                             break;
                         } else if (root.B.ContainsKey(schemaNamespace + "." + navProperty.R)) {
-                            entity = root.B.E(schemaNamespace + "." + navProperty.R);
+                            entity = root.B.Get(schemaNamespace + "." + navProperty.R);
                             break;
                         } else if (root.B.ContainsKey(root.I + "." + typeName)) {
-                            entity = root.B.E(root.I + "." + typeName);
+                            entity = root.B.Get(root.I + "." + typeName);
                             break;
                         } else if (root.B.ContainsKey(root.C + "." + typeName)) {
-                            entity = root.B.E(root.C + "." + typeName);
+                            entity = root.B.Get(root.C + "." + typeName);
                             break;
                         }
                     }
@@ -785,12 +785,12 @@ namespace ceo190K {
         /// Href segments are mapped back to their table names. Other names pass through unchanged.
         /// </summary>
         private string ResolveTableName(string name) {
-            return hrefTableNames.ContainsKey(name) ? hrefTableNames.E(name) : name;
+            return hrefTableNames.ContainsKey(name) ? hrefTableNames.Get(name) : name;
         }
 
         protected internal virtual void WriteColumn(ODataColumn column) {
             if (realTableNames.ContainsKey(column.I)) {
-                column.I = realTableNames.E(column.I);
+                column.I = realTableNames.Get(column.I);
             }
 
             // When Etag support is on, the Etag column is marked as usable in WHERE clauses.

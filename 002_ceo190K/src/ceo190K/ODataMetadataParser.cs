@@ -112,7 +112,7 @@ namespace ceo190K {
             if (!url.EndsWith("/")) {
                 url += "/";
             }
-            return capabilityCache.ContainsKey(url) ? capabilityCache.E(url).n : null;
+            return capabilityCache.ContainsKey(url) ? capabilityCache.Get(url).n : null;
         }
 
         public static bool T(string url) {
@@ -122,7 +122,7 @@ namespace ceo190K {
             if (!url.EndsWith("/")) {
                 url += "/";
             }
-            return capabilityCache.ContainsKey(url) ? capabilityCache.E(url).P : false;
+            return capabilityCache.ContainsKey(url) ? capabilityCache.Get(url).P : false;
         }
 
         public static bool S(string url) {
@@ -132,7 +132,7 @@ namespace ceo190K {
             if (!url.EndsWith("/")) {
                 url += "/";
             }
-            return capabilityCache.ContainsKey(url) ? capabilityCache.E(url).b : false;
+            return capabilityCache.ContainsKey(url) ? capabilityCache.Get(url).b : false;
         }
 
         public static bool m(string url) {
@@ -142,7 +142,7 @@ namespace ceo190K {
             if (!url.EndsWith("/")) {
                 url += "/";
             }
-            return capabilityCache.ContainsKey(url) ? capabilityCache.E(url).d : false;
+            return capabilityCache.ContainsKey(url) ? capabilityCache.Get(url).d : false;
         }
 
         public void gM() {
@@ -160,16 +160,16 @@ namespace ceo190K {
                     EdmProperty pendingColumn = pending.j;
                     foreach (EdmSchema schema in metadata.U) {
                         if (schema.i.ContainsKey(pending.R)) {
-                            ApplyComplexType(schema.i.E(pending.R), pendingColumn, pending.g);
+                            ApplyComplexType(schema.i.Get(pending.R), pendingColumn, pending.g);
                         }
                     }
                 }
             }
             foreach (EdmSchema schema in metadata.U) {
                 schema.O.Sort(new EdmEntitySet());
-                KeyCursor keys = schema.B.I();
+                KeyCursor keys = schema.B.GetKeyCursor();
                 while (keys.nM()) {
-                    EdmEntityType entityType = schema.B.E((string)keys.nd());
+                    EdmEntityType entityType = schema.B.Get((string)keys.nd());
                     foreach (EdmProperty column in entityType.K) {
                         if (entityType.h.Contains(column.u) || entityType.h.Contains(schema.I + "." + column.u)) {
                             column.D = true;
@@ -178,9 +178,9 @@ namespace ceo190K {
                     ResolveNavigationTypes(entityType);
                 }
                 if (sortColumns) {
-                    keys = schema.B.I();
+                    keys = schema.B.GetKeyCursor();
                     while (keys.nM()) {
-                        EdmEntityType entityType = schema.B.E((string)keys.nd());
+                        EdmEntityType entityType = schema.B.Get((string)keys.nd());
                         entityType.K.Sort(new EdmProperty());
                         entityType.U.Sort(new EdmNavigationProperty());
                         foreach (EdmNavigationProperty navigation in entityType.U) {
@@ -199,7 +199,7 @@ namespace ceo190K {
                                     if (navigation.K == null) {
                                         navigation.K = new ODataList<EdmReferentialConstraint>();
                                     }
-                                    navigation.K.Add(other.dhg.E(associationName).Q);
+                                    navigation.K.Add(other.dhg.Get(associationName).Q);
                                     break;
                                 }
                             }
@@ -213,15 +213,15 @@ namespace ceo190K {
                     foreach (EdmSchema other in metadata.U) {
                         EdmEntityType entityType = null;
                         if (other.B.ContainsKey(other.I + "." + entitySet.H)) {
-                            entityType = other.B.E(other.I + "." + entitySet.H);
+                            entityType = other.B.Get(other.I + "." + entitySet.H);
                         } else if (other.B.ContainsKey(entitySet.H)) {
-                            entityType = other.B.E(entitySet.H);
+                            entityType = other.B.Get(entitySet.H);
                         } else if (entitySet.H.StartsWith(other.C + ".")) {
                             string typeName = StringHelpers.Substring(entitySet.H, other.C.Length + 1);
                             if (other.B.Contains(typeName)) {
-                                entityType = other.B.E(typeName);
+                                entityType = other.B.Get(typeName);
                             } else if (other.B.Contains(other.I + "." + typeName)) {
-                                entityType = other.B.E(other.I + "." + typeName);
+                                entityType = other.B.Get(other.I + "." + typeName);
                             }
                         }
                         if (entityType != null) {
@@ -234,7 +234,7 @@ namespace ceo190K {
             lock (capabilityCache) {
                 if (!capabilityCache.ContainsKey(serviceUrl)) {
                     capabilities.n = string.Concat(metadata.I);
-                    capabilityCache.tk(serviceUrl, capabilities);
+                    capabilityCache.Put(serviceUrl, capabilities);
                 }
             }
         }
@@ -252,19 +252,19 @@ namespace ceo190K {
                         if (navigation.B == null || !schema.dhg.ContainsKey(navigation.B)) {
                             continue;
                         }
-                        EdmAssociation association = schema.dhg.E(navigation.B);
+                        EdmAssociation association = schema.dhg.Get(navigation.B);
                         foreach (EdmAssociationEnd end in association.a) {
                             if (!end.y.Equals(navigation.n)) {
                                 continue;
                             }
                             foreach (EdmSchema target in metadata.U) {
                                 if (target.B.ContainsKey(end.E)) {
-                                    navigation.R = target.B.E(end.E).M;
+                                    navigation.R = target.B.Get(end.E).M;
                                     navigation.Q = target.I;
                                     break;
                                 }
                                 if (target.B.ContainsKey(target.I + "." + end.E)) {
-                                    navigation.R = target.B.E(target.I + "." + end.E).M;
+                                    navigation.R = target.B.Get(target.I + "." + end.E).M;
                                     navigation.Q = target.I;
                                     break;
                                 }
@@ -362,17 +362,17 @@ namespace ceo190K {
                     entityType.k = B.B("BaseType");
                     entityType.M = B.B("Name");
                     for (int index = 0; index < B.S(); index++) {
-                        entityType.dfs.tk(B.K(index), B.m(index));
+                        entityType.dfs.Put(B.K(index), B.m(index));
                     }
                     entityType.G = currentSchema.I;
                     currentEntityType = entityType;
-                    currentSchema.B.tk(currentSchema.I + "." + entityType.M, entityType);
+                    currentSchema.B.Put(currentSchema.I + "." + entityType.M, entityType);
                 } else if (qualifiedName.Equals("EntitySet")) {
                     EdmEntitySet entitySet = new EdmEntitySet();
                     entitySet.H = B.B("EntityType");
                     entitySet.K = B.B("Name");
                     currentSchema.O.Add(entitySet);
-                    currentSchema.Y.tk(entitySet.H, entitySet);
+                    currentSchema.Y.Put(entitySet.H, entitySet);
                 } else if (qualifiedName.Equals("Singleton")) {
                     EdmEntitySet singleton = new EdmEntitySet();
                     singleton.H = B.B("Type");
@@ -381,7 +381,7 @@ namespace ceo190K {
                     currentSchema.O.Add(singleton);
                 } else if (qualifiedName.Equals("NavigationPropertyBinding")) {
                     EdmEntitySet entitySet = currentSchema.O.j(currentSchema.O.V() - 1);
-                    entitySet.d.tk(B.B("Path"), B.B("Target"));
+                    entitySet.d.Put(B.B("Path"), B.B("Target"));
                 } else if (getFunctions && qualifiedName.Equals("Function") || qualifiedName.Equals("Action")) {
                     EdmFunction function = new EdmFunction();
                     function.N = B.B("Name");
@@ -477,9 +477,9 @@ namespace ceo190K {
                     EdmAssociation association = new EdmAssociation();
                     association.n = B.B("Name");
                     currentAssociation = association;
-                    currentSchema.dhg.tk(currentSchema.I + "." + association.n, association);
+                    currentSchema.dhg.Put(currentSchema.I + "." + association.n, association);
                 } else if (currentPath.EndsWith("Association/End")) {
-                    if (currentSchema.dhg.m() > 0) {
+                    if (currentSchema.dhg.Size() > 0) {
                         EdmAssociationEnd end = new EdmAssociationEnd();
                         end.b = B.B("Multiplicity");
                         end.y = B.B("Role");
@@ -511,7 +511,7 @@ namespace ceo190K {
                         }
                         for (int index = 0; index < B.S(); index++) {
                             if (propertyAttributes.IndexOf(B.K(index).ToLower()) == -1) {
-                                column.M.tk(B.K(index), B.m(index));
+                                column.M.Put(B.K(index), B.m(index));
                             }
                         }
                         if (currentEntityType.h.Contains(currentSchema.I + "." + column.u)) {
@@ -520,7 +520,7 @@ namespace ceo190K {
                             column.a = false;
                         }
                         currentEntityType.K.Add(column);
-                        currentEntityType.E.tk(column.u, column);
+                        currentEntityType.E.Put(column.u, column);
                         string type = column.e;
                         if (column.e.IndexOf("Collection(") == 0) {
                             type = StringHelpers.Substring(type, 11, type.Length - 1);
@@ -535,7 +535,7 @@ namespace ceo190K {
                             if (onProperty || onEntityType) {
                                 EdmAnnotation annotation = new EdmAnnotation();
                                 for (int index = 0; index < B.S(); index++) {
-                                    annotation.x.tk(B.K(index), B.m(index));
+                                    annotation.x.Put(B.K(index), B.m(index));
                                 }
                                 if (onProperty) {
                                     EdmProperty column = currentEntityType.K.W();
@@ -578,7 +578,7 @@ namespace ceo190K {
                             }
                             navigation.K.Add(constraint);
                             if (currentEntityType.E.ContainsKey(constraint.p)) {
-                                currentEntityType.E.E(constraint.p).d = navigation;
+                                currentEntityType.E.Get(constraint.p).d = navigation;
                             }
                         }
                     } else if (qualifiedName.Equals("ComplexType")) {
@@ -587,7 +587,7 @@ namespace ceo190K {
                         complexType.b = B.B("BaseType");
                         complexType.i = currentSchema.I;
                         currentComplexType = complexType;
-                        currentSchema.i.tk(complexType.i + "." + complexType.k, currentComplexType);
+                        currentSchema.i.Put(complexType.i + "." + complexType.k, currentComplexType);
                     } else if (qualifiedName.Equals("EnumType")) {
                         EdmEnumType enumType = new EdmEnumType();
                         enumType.k = B.B("Name");
@@ -601,7 +601,7 @@ namespace ceo190K {
                         }
                         enumType.i = currentSchema.I;
                         currentComplexType = enumType;
-                        currentSchema.i.tk(enumType.i + "." + enumType.k, currentComplexType);
+                        currentSchema.i.Put(enumType.i + "." + enumType.k, currentComplexType);
                     } else if (qualifiedName.Equals("Property") && AL.tS(currentPath, "/edmx/dataservices/schema/complextype/property")) {
                         EdmProperty column = new EdmProperty();
                         column.u = B.B("Name");
@@ -633,12 +633,12 @@ namespace ceo190K {
                         if (column.E == null) {
                             column.E = new ODataList<EdmAnnotation>();
                         }
-                        column.E.W().x.tk("String", currentText);
+                        column.E.W().x.Put("String", currentText);
                     } else if (getAnnotations && AL.tS(currentPath, "/edmx/dataservices/schema/entitytype/annotation/string")) {
                         if (currentEntityType.l == null) {
                             currentEntityType.l = new ODataList<EdmAnnotation>();
                         }
-                        currentEntityType.l.W().x.tk("String", currentText);
+                        currentEntityType.l.W().x.Put("String", currentText);
                     }
                 }
                 if (parseError == null) {
@@ -667,7 +667,7 @@ namespace ceo190K {
                 return;
             }
             if (currentSchema.i.ContainsKey(column.e)) {
-                ApplyComplexType(currentSchema.i.E(column.e), column, currentEntityType);
+                ApplyComplexType(currentSchema.i.Get(column.e), column, currentEntityType);
                 if (column.t is EdmEnumType) {
                     column.e += ".Edm.String";
                 }
@@ -688,7 +688,7 @@ namespace ceo190K {
             EdmComplexType baseType = null;
             foreach (EdmSchema schema in metadata.U) {
                 if (schema.i.ContainsKey(complexType.b)) {
-                    baseType = schema.i.E(complexType.b);
+                    baseType = schema.i.Get(complexType.b);
                     break;
                 }
             }

@@ -468,7 +468,7 @@ namespace ceo190K {
                 if (column.GetIsKey() && ODataRequestBuilder.x(column)) {
                     String value = parameters.nX(column.GetColumnName());
                     if (!AL.fM(value))
-                        values.tk(column.GetColumnName(), value);
+                        values.Put(column.GetColumnName(), value);
                 }
             }
         }
@@ -476,11 +476,11 @@ namespace ceo190K {
             foreach (ColumnInfo column in columns) {
                 if (!AL.fM(column.GetExtraInfo(property)) && AL.tH(column.GetExtraInfo(property), false)) {
                     if (query.nU(column.GetColumnName()) != null)
-                        values.tk(column.GetColumnName(), query.nU(column.GetColumnName()));
+                        values.Put(column.GetColumnName(), query.nU(column.GetColumnName()));
                     else if (criteria != null) {
                         String value = QueryHelpers.Tv(criteria, column.GetColumnName());
                         if (!AL.fM(value))
-                            values.tk(column.GetColumnName(), value);
+                            values.Put(column.GetColumnName(), value);
                     }
                 }
             }

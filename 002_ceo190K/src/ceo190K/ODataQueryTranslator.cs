@@ -706,7 +706,7 @@ namespace ceo190K
                 j((SqlFormulaColumn)spec.GetExpr(), key);
                 if (aliases != null && aliases.ContainsKey(key.ToString()))
                 {
-                    orderBy = aliases.E(key.ToString());
+                    orderBy = aliases.Get(key.ToString());
                 }
             }
 
@@ -967,7 +967,7 @@ namespace ceo190K
                     }
                     else if (criteria.GetLeft() is SqlFormulaColumn)
                     {
-                        if (this.dfi || (aliases != null && aliases.m() > 0))
+                        if (this.dfi || (aliases != null && aliases.Size() > 0))
                         {
                             leftOperand = this.ResolveFormulaOperand((SqlFormulaColumn)criteria.GetLeft(), aliases);
                         }
@@ -1025,12 +1025,12 @@ namespace ceo190K
                 // the lookup off, instead of overwriting the first value.
                 if (this.keyLookup.KeyValues != null && criteria.GetOperator() == ComparisonType.EQUAL && (criteria.GetLeft() is SqlGeneralColumn) && leftOperand.T != null && leftOperand.T.GetIsKey() && leftOperand.D != QueryHelpers.OperandKind.KEYWORD_TABLE && (criteria.GetRight() is SqlValueExpression) && !this.keyLookup.KeyValues.ContainsKey(leftOperand.T))
                 {
-                    this.keyLookup.KeyValues.tk(leftOperand.T, rightOperand.C);
+                    this.keyLookup.KeyValues.Put(leftOperand.T, rightOperand.C);
                     this.keyLookup.MatchedKeyCount += 1;
                 }
                 else if (this.keyLookup.KeyValues != null && criteria.GetOperator() == ComparisonType.EQUAL && (criteria.GetRight() is SqlGeneralColumn) && rightOperand.T != null && rightOperand.T.GetIsKey() && rightOperand.D != QueryHelpers.OperandKind.KEYWORD_TABLE && (criteria.GetLeft() is SqlValueExpression) && !this.keyLookup.KeyValues.ContainsKey(rightOperand.T))
                 {
-                    this.keyLookup.KeyValues.tk(rightOperand.T, leftOperand.C);
+                    this.keyLookup.KeyValues.Put(rightOperand.T, leftOperand.C);
                     this.keyLookup.MatchedKeyCount += 1;
                 }
                 else
@@ -1613,7 +1613,7 @@ namespace ceo190K
                 j(formula, key);
                 if (aliases.ContainsKey(key.ToString()))
                 {
-                    operand.C = aliases.E(key.ToString());
+                    operand.C = aliases.Get(key.ToString());
                 }
                 else
                 {
@@ -1696,7 +1696,7 @@ namespace ceo190K
                     if ((column is SqlFormulaColumn) && m((SqlFormulaColumn)column, this.aggregateFunctions))
                     {
                         j(column, key);
-                        aliases.tk(key.ToString(), column.GetAlias());
+                        aliases.Put(key.ToString(), column.GetAlias());
                         key.SetLength(0);
                     }
                 }
@@ -1720,7 +1720,7 @@ namespace ceo190K
                 if ((column is SqlFormulaColumn) && m((SqlFormulaColumn)column, functions))
                 {
                     j(column, key);
-                    aliases.tk(key.ToString(), column.GetAlias());
+                    aliases.Put(key.ToString(), column.GetAlias());
                     key.SetLength(0);
                 }
             }
@@ -2681,17 +2681,17 @@ namespace ceo190K
                 }
 
                 TextBuilder keyPath = new TextBuilder();
-                if (this.KeyValues != null && this.KeyValues.m() > 0 && this.KeyValues.m() == this.KeyColumnCount && this.KeyColumnCount == this.MatchedKeyCount)
+                if (this.KeyValues != null && this.KeyValues.Size() > 0 && this.KeyValues.Size() == this.KeyColumnCount && this.KeyColumnCount == this.MatchedKeyCount)
                 {
                     string[] sortedKeys = null;
                     if (sortKeys)
                     {
-                        sortedKeys = new string[this.KeyValues.m()];
+                        sortedKeys = new string[this.KeyValues.Size()];
                     }
 
                     int keyIndex = 0;
                     keyPath.Append(resourcePath).Append("(");
-                    KeyCursor iterator = this.KeyValues.I();
+                    KeyCursor iterator = this.KeyValues.GetKeyCursor();
                     bool first = true;
                     while (iterator.nM())
                     {
@@ -2708,21 +2708,21 @@ namespace ceo190K
                             dataType = EdmTypes.S(column.GetDataType());
                         }
 
-                        if (this.KeyValues.m() > 1)
+                        if (this.KeyValues.Size() > 1)
                         {
                             if (!sortKeys)
                             {
                                 keyPath.Append((first ? "" : ",")).Append(name).Append("=").Append(ODataLiterals
-                                    .H(dataType, this.KeyValues.E(column), version, "", formatFlag, dateFormat, dateTimeFormat, dateTimeOffsetFormat, valueFormat, true));
+                                    .H(dataType, this.KeyValues.Get(column), version, "", formatFlag, dateFormat, dateTimeFormat, dateTimeOffsetFormat, valueFormat, true));
                             }
                             else
                             {
-                                sortedKeys[keyIndex++] = AL.ff(name) + "=" + ODataLiterals.H(dataType, this.KeyValues.E(column), version, "", formatFlag, dateFormat, dateTimeFormat, dateTimeOffsetFormat, valueFormat, true);
+                                sortedKeys[keyIndex++] = AL.ff(name) + "=" + ODataLiterals.H(dataType, this.KeyValues.Get(column), version, "", formatFlag, dateFormat, dateTimeFormat, dateTimeOffsetFormat, valueFormat, true);
                             }
                         }
                         else
                         {
-                            keyPath.Append(ODataLiterals.H(dataType, this.KeyValues.E(column), version, "", formatFlag, dateFormat, dateTimeFormat, dateTimeOffsetFormat, valueFormat, true));
+                            keyPath.Append(ODataLiterals.H(dataType, this.KeyValues.Get(column), version, "", formatFlag, dateFormat, dateTimeFormat, dateTimeOffsetFormat, valueFormat, true));
                         }
 
                         first = false;

@@ -186,7 +186,7 @@ namespace ceo190K {
             string key;
             foreach (string entry in parentIdKeys) {
                 key = entry;
-                parentIds.tk(StringHelpers.Substring(key, 9), settings.nU(key));
+                parentIds.Put(StringHelpers.Substring(key, 9), settings.nU(key));
             }
             if (!AL.fM(dfv.nU("format"))) {
                 // The format is upper-cased so that the later comparisons with "JSON" and "XML"
@@ -766,25 +766,25 @@ namespace ceo190K {
         private TypedHashtable<string, string> translations = null;
         protected internal ODataResources() {
             translations = new TypedHashtable<string, string>();
-            translations.tk("Invalid parameter. Use the syntax paramname=value.", "無効なパラメーターです。構文paramname=valueを使用してください。");
-            translations.tk("An error occurred while reading the metadata. There is a mismatch in the number of ReferentialConstraint properties for the table.", "メタデータの読み取り中にエラーが発生しました。テーブルのReferentialConstraintプロパティの数に不一致があります。");
-            translations.tk("Unable to find the table {0}.", "テーブル{0}が見つかりません。");
-            translations.tk("The Complex Type is invalid.", "複合型は無効です。");
-            translations.tk("The type {0} is not a recognized type. Available types are listed on http://docs.oasis-open.org/odata/odata/v4.0/errata02/os/complete/part3-csdl/odata-v4.0-errata02-os-part3-csdl-complete.html#_Toc406397943", "型{0}は、認められた型ではありません。使用できる型は、http://msdn.microsoft.com/en-us/library/gg309461.aspxにリストされています。");
-            translations.tk("Unable to determine the name of the temporary table used to perform the bulk operation.", "一括操作の実行に使用する一時テーブルの名前を特定できません。");
-            translations.tk("Unable to find a table that matches {0}.", "{0}と一致するテーブルが見つかりません。");
-            translations.tk("The Id specified in the NavigateFromUrl was invalid. This value must match the Id of an entity in the OData source.", "NavigateFromUrlに指定されたIDは無効でした。この値は、ODataソースにあるエンティティのIDと一致している必要があります。");
-            translations.tk("Unable to find a relationship between the {0} table and the supplied data URL. Select data from a related table or remove the data URL from the connection.", "{0}テーブルと提供されたデータURLとの関係が見つかりません。関連するテーブルからデータを選択するか、接続からデータURLを削除してください。");
-            translations.tk("{0} cannot be joined to {1}. There is no navigation property in the OData structure that navigates from {0} to {1}.", "{0}を{1}に結合できません。{0}から{1}に移動するOData構造体にNavigationプロパティがありません。");
-            translations.tk("Unable to perform the requested join. There are too many child tables of {0} with a one-to-many relationship.", "要求された結合を実行できません。1対多の関係を持つ{0}の子テーブルが多すぎます。");
-            translations.tk("The function {0} has too many inputs. Input a maximum of {1} inputs.", "関数{0}の入力が多すぎます。入力は最大{1}個です。");
-            translations.tk("The function {0} is not a recognized OData function.", "関数{0}は、認められたOData関数ではありません。");
-            translations.tk("The format of the name '{0}' is incorrect. Column references in join queries should be of the form [Schema].(Table|Alias).ColumnName.", "名前'{0}'の形式が正しくありません。Joinクエリーの列参照は、[Schema].(Table|Alias).ColumnNameの形式でなければなりません。");
-            translations.tk("Unrecognized response from the server.", "サーバーから認識できない応答がありました。");
-            translations.tk("The server did not return any tables.", "サーバーはテーブルを返しませんでした。");
-            translations.tk("The OAuthRequestTokenURL must be specified when using OAuth version 1.0.", "OAuthバージョン1.0を使用する場合は、OAuthRequestTokenURLを指定する必要があります。");
-            translations.tk("The OAuthAccessTokenURL must be specified.", "OAuthAccessTokenURLを指定する必要があります。");
-            translations.tk("The OAuthClientId and OAuthClientSecret values must be specified.", "OAuthClientIdとOAuthClientSecretの値を指定する必要があります。");
+            translations.Put("Invalid parameter. Use the syntax paramname=value.", "無効なパラメーターです。構文paramname=valueを使用してください。");
+            translations.Put("An error occurred while reading the metadata. There is a mismatch in the number of ReferentialConstraint properties for the table.", "メタデータの読み取り中にエラーが発生しました。テーブルのReferentialConstraintプロパティの数に不一致があります。");
+            translations.Put("Unable to find the table {0}.", "テーブル{0}が見つかりません。");
+            translations.Put("The Complex Type is invalid.", "複合型は無効です。");
+            translations.Put("The type {0} is not a recognized type. Available types are listed on http://docs.oasis-open.org/odata/odata/v4.0/errata02/os/complete/part3-csdl/odata-v4.0-errata02-os-part3-csdl-complete.html#_Toc406397943", "型{0}は、認められた型ではありません。使用できる型は、http://msdn.microsoft.com/en-us/library/gg309461.aspxにリストされています。");
+            translations.Put("Unable to determine the name of the temporary table used to perform the bulk operation.", "一括操作の実行に使用する一時テーブルの名前を特定できません。");
+            translations.Put("Unable to find a table that matches {0}.", "{0}と一致するテーブルが見つかりません。");
+            translations.Put("The Id specified in the NavigateFromUrl was invalid. This value must match the Id of an entity in the OData source.", "NavigateFromUrlに指定されたIDは無効でした。この値は、ODataソースにあるエンティティのIDと一致している必要があります。");
+            translations.Put("Unable to find a relationship between the {0} table and the supplied data URL. Select data from a related table or remove the data URL from the connection.", "{0}テーブルと提供されたデータURLとの関係が見つかりません。関連するテーブルからデータを選択するか、接続からデータURLを削除してください。");
+            translations.Put("{0} cannot be joined to {1}. There is no navigation property in the OData structure that navigates from {0} to {1}.", "{0}を{1}に結合できません。{0}から{1}に移動するOData構造体にNavigationプロパティがありません。");
+            translations.Put("Unable to perform the requested join. There are too many child tables of {0} with a one-to-many relationship.", "要求された結合を実行できません。1対多の関係を持つ{0}の子テーブルが多すぎます。");
+            translations.Put("The function {0} has too many inputs. Input a maximum of {1} inputs.", "関数{0}の入力が多すぎます。入力は最大{1}個です。");
+            translations.Put("The function {0} is not a recognized OData function.", "関数{0}は、認められたOData関数ではありません。");
+            translations.Put("The format of the name '{0}' is incorrect. Column references in join queries should be of the form [Schema].(Table|Alias).ColumnName.", "名前'{0}'の形式が正しくありません。Joinクエリーの列参照は、[Schema].(Table|Alias).ColumnNameの形式でなければなりません。");
+            translations.Put("Unrecognized response from the server.", "サーバーから認識できない応答がありました。");
+            translations.Put("The server did not return any tables.", "サーバーはテーブルを返しませんでした。");
+            translations.Put("The OAuthRequestTokenURL must be specified when using OAuth version 1.0.", "OAuthバージョン1.0を使用する場合は、OAuthRequestTokenURLを指定する必要があります。");
+            translations.Put("The OAuthAccessTokenURL must be specified.", "OAuthAccessTokenURLを指定する必要があります。");
+            translations.Put("The OAuthClientId and OAuthClientSecret values must be specified.", "OAuthClientIdとOAuthClientSecretの値を指定する必要があります。");
         }
         /// <summary>
         /// A message is translated only for the MessageLanguage.asi language and only when a translation exists.
@@ -793,7 +793,7 @@ namespace ceo190K {
         public string v(string language, string message) {
             string text = message;
             if (language.Equals(MessageLanguage.asi)) {
-                string translated = this.translations.E(message);
+                string translated = this.translations.Get(message);
                 if (!AL.fM(translated)) {
                     text = translated;
                 }

@@ -876,7 +876,7 @@ namespace ceo190K {
                             if(type.IndexOf("#Collection(") == 0) {
                                 property.f = name;
                                 property.h = type;
-                                u.tk(property.f,property);
+                                u.Put(property.f,property);
                             }else if (type.IndexOf("Edm.") != 0 && name.IndexOf('.') > 0) {
                                 string[] typeParts = AL.OE(type,true,'|');
                                 string[] nameParts = AL.OE(name,true,'.');
@@ -885,22 +885,22 @@ namespace ceo190K {
                                 for(int level = 0; level < depth - 1; level++) {
                                     string part = nameParts [ level ];
                                     if(parent == null && u.ContainsKey(part)) {
-                                        parent = u.E(part);
+                                        parent = u.Get(part);
                                     }else if(parent == null) {
                                         parent = new ODataColumn();
                                         parent.f = part;
                                         parent.h = typeParts [ level ];
                                         parent.T = new TypedHashtable<string,ODataColumn>();
-                                        u.tk(parent.f,parent);
+                                        u.Put(parent.f,parent);
                                     }else{
                                         if(parent.T.ContainsKey(part)) {
-                                            parent = parent.T.E(part);
+                                            parent = parent.T.Get(part);
                                         }else{
                                             ODataColumn child = new ODataColumn();
                                             child.f = part;
                                             child.h = typeParts [ level ];
                                             child.T = new TypedHashtable<string,ODataColumn>();
-                                            parent.T.tk(child.f,child);
+                                            parent.T.Put(child.f,child);
                                             parent = child;
                                         }
                                     }
@@ -913,7 +913,7 @@ namespace ceo190K {
                                     }else{
                                         property.h = lastType;
                                     }
-                                    parent.T.tk(property.f,property);
+                                    parent.T.Put(property.f,property);
                                 }
                             }else if(type.IndexOf("Edm.") != 0 && type.IndexOf("Edm.") > -1) {
                                 if(dfx.Equals("JSON")) {
@@ -922,11 +922,11 @@ namespace ceo190K {
                                 property.f = name;
                                 property.h = StringHelpers.Substring(type,0,type.IndexOf(".Edm."));
                                 property.S = true;
-                                u.tk(property.f,property);
+                                u.Put(property.f,property);
                             }else{
                                 property.f = dfv.Un("propertyname",index);
                                 property.h = dfv.Un("propertytype",index);
-                                u.tk(property.f,property);
+                                u.Put(property.f,property);
                             }
                         }
                     }else{

@@ -80,7 +80,7 @@ namespace ceo190K {
       // Only the property named MessageLanguage.asi is remapped. For any other property, or when the map has no
       // value, the input value is returned unchanged.
       if (name.Equals(MessageLanguage.asi)) {
-        string mapped = valueMap.E(value);
+        string mapped = valueMap.Get(value);
         if(!AL.fM(mapped)) {
           result = mapped;
         }

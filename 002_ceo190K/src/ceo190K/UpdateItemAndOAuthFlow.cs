@@ -173,16 +173,16 @@ namespace ceo190K {
                 if ("Recurrence_Type,Recurrence_Duration".IndexOf(fieldName) < 0) {
                     if (AL.fM(fieldIndex)) {
                         path = changePath + "/t:FieldURI@FieldURI";
-                        map.tk(path, fieldUri);
+                        map.Put(path, fieldUri);
                         setFields.Add(path);
                     } else {
                         // Indexed fields write both FieldURI and FieldIndex, from the field URI and
                         // the field's index.
                         path = changePath + "/t:IndexedFieldURI@FieldURI";
-                        map.tk(path, fieldUri);
+                        map.Put(path, fieldUri);
                         setFields.Add(path);
                         path = changePath + "/t:IndexedFieldURI@FieldIndex";
-                        map.tk(path, fieldIndex);
+                        map.Put(path, fieldIndex);
                         setFields.Add(path);
                     }
 
@@ -228,7 +228,7 @@ namespace ceo190K {
                                 if (commonSegments.f() > 1 && AL.tS(existing.C(), fieldUri)) {
                                     // The FieldURI entry for this position is removed from the
                                     // map, so the merged position emits no FieldURI of its own.
-                                    map.o(changePath + "/t:FieldURI@FieldURI");
+                                    map.Take(changePath + "/t:FieldURI@FieldURI");
                                     var segmentEnumerator = commonSegments.C();
                                     try {
                                         while (segmentEnumerator.MoveNext()) {
@@ -247,7 +247,7 @@ namespace ceo190K {
                                     // "SetItemField[1]".
                                     path = AL.Oy(path, "[" + i + "]", "[" + existing.u() + "]");
                                     path = AddPrefix("t", elementName, path);
-                                    map.tk(path, fieldValue);
+                                    map.Put(path, fieldValue);
                                     setFields.Add(path);
                                     merged = true;
                                 }
@@ -262,16 +262,16 @@ namespace ceo190K {
                             var item = new WrittenField(path, fieldUri, i);
                             paths.Add(item);
                             path = AddPrefix("t", elementName, path);
-                            map.tk(path, fieldValue);
+                            map.Put(path, fieldValue);
                             setFields.Add(path);
                             if (!AL.fM(fieldIndex)) {
                                 if (!AL.fM(keyPath)) {
                                     // The Key attribute goes on the element that held "{key}", or
                                     // otherwise on the value element itself.
-                                    map.tk(keyPath + "@Key", fieldIndex);
+                                    map.Put(keyPath + "@Key", fieldIndex);
                                     setFields.Add(keyPath + "@Key");
                                 } else {
-                                    map.tk(path + "@Key", fieldIndex);
+                                    map.Put(path + "@Key", fieldIndex);
                                     setFields.Add(path + "@Key");
                                 }
                             }
@@ -287,7 +287,7 @@ namespace ceo190K {
                 while (fieldEnumerator.MoveNext()) {
                     string field = fieldEnumerator.get_Current();
                     if (map.ContainsKey(field)) {
-                        changes.B(field, map.E(field));
+                        changes.B(field, map.Get(field));
                     }
                 }
             } finally {
@@ -513,7 +513,7 @@ namespace ceo190K {
                         condition.j(value);
                         condition.S(@operator);
                         // Conditions are keyed by the lower-cased column name.
-                        conditions.tk(columnName.ToLower(), condition);
+                        conditions.Put(columnName.ToLower(), condition);
                     }
 
                     result = base.Visit(expression);
