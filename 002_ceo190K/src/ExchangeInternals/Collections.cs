@@ -83,20 +83,20 @@ namespace ceo190K {
 	}
 
 	/// <summary>
-	/// String-keyed map that keeps insertion order and ignores case in its keys: j puts, p gets.
+	/// String-keyed map that keeps insertion order and ignores case in its keys: Put puts, Get gets.
 	/// Mapping lists (xpath to column) and name lookups both use it.
 	/// </summary>
 	internal class OrderedNameMap : IEnumerable {
 		private readonly OrderedDictionary entries = new OrderedDictionary(StringComparer.OrdinalIgnoreCase);
 
-		public void j(string key, object value) {
+		public void Put(string key, object value) {
 			entries[key] = value;
 		}
-		public object p(string key) {
+		public object Get(string key) {
 			return key == null ? null : entries[key];
 		}
-		public object p(object key) {
-			return p(key as string);
+		public object Get(object key) {
+			return Get(key as string);
 		}
 		public bool ContainsKey(string key) {
 			return key != null && entries.Contains(key);
@@ -114,11 +114,11 @@ namespace ceo190K {
 			get { return entries.Count; }
 		}
 		/// <summary>The count of entries.</summary>
-		public int o() {
+		public int Size() {
 			return entries.Count;
 		}
 		/// <summary>A cursor over the keys.</summary>
-		public KeyCursor N() {
+		public KeyCursor GetKeyCursor() {
 			return new KeyCursor(Keys());
 		}
 		public string[] Keys() {

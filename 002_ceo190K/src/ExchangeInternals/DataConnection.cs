@@ -117,7 +117,7 @@ namespace ceo190K {
 		/// <summary>Takes over the connection properties (names already normalised by AL.Md).</summary>
 		internal void S(OrderedNameMap values) {
 			foreach (string key in values.Keys()) {
-				properties[key] = Convert.ToString(values.p(key), CultureInfo.InvariantCulture);
+				properties[key] = Convert.ToString(values.Get(key), CultureInfo.InvariantCulture);
 			}
 		}
 

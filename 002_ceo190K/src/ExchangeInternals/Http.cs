@@ -44,11 +44,11 @@ namespace ceo190K {
 			}
 		}
 		public void W(string name, string value) {
-			headers.j(name, value);
+			headers.Put(name, value);
 		}
 		/// <summary>Sets a header (replacing one of the same name).</summary>
 		public void A(string name, string value) {
-			headers.j(name, value);
+			headers.Put(name, value);
 		}
 		/// <summary>The headers to send, by name.</summary>
 		public OrderedNameMap Cy() { return headers; }
@@ -183,10 +183,10 @@ namespace ceo190K {
 			statusText = response.StatusDescription ?? "";
 			responseContentType = response.ContentType ?? "";
 			foreach (string name in response.Headers.AllKeys) {
-				responseHeaders.j(name.ToLowerInvariant(), response.Headers[name]);
+				responseHeaders.Put(name.ToLowerInvariant(), response.Headers[name]);
 			}
 			foreach (Cookie cookie in response.Cookies) {
-				cookies.j(cookie.Name, cookie.Value);
+				cookies.Put(cookie.Name, cookie.Value);
 			}
 			string setCookie = response.Headers["Set-Cookie"];
 			if (!AL.fM(setCookie) && response.Cookies.Count == 0) {
@@ -194,7 +194,7 @@ namespace ceo190K {
 					string pair = part.Split(';')[0];
 					int eq = pair.IndexOf('=');
 					if (eq > 0) {
-						cookies.j(pair.Substring(0, eq).Trim(), pair.Substring(eq + 1).Trim());
+						cookies.Put(pair.Substring(0, eq).Trim(), pair.Substring(eq + 1).Trim());
 					}
 				}
 			}
@@ -270,7 +270,7 @@ namespace ceo190K {
 				request.Accept = settings.accept;
 			}
 			foreach (string name in settings.headers.Keys()) {
-				string value = Convert.ToString(settings.headers.p(name));
+				string value = Convert.ToString(settings.headers.Get(name));
 				if (StringHelpers.EqualsIgnoreCase(name, "accept")) {
 					request.Accept = value;
 				} else {

@@ -22,7 +22,7 @@ namespace ceo190K {
 				return value;
 			}
 			if (positional && index != null && row != null && name != null && index.ContainsKey(name)) {
-				int place = Convert.ToInt32(index.p(name));
+				int place = Convert.ToInt32(index.Get(name));
 				return place < row.Count ? Convert.ToString(row[place]) ?? "" : "";
 			}
 			return "";
@@ -263,7 +263,7 @@ namespace ceo190K {
 		public ItemView(string prefix, PositionalRow row) {
 			item = new OperationItem();
 			foreach (string name in row.Index.Keys()) {
-				int place = Convert.ToInt32(row.Index.p(name));
+				int place = Convert.ToInt32(row.Index.Get(name));
 				object value = place < row.Values.Count ? row.Values[place] : null;
 				item.yc(prefix + name, value == null ? null : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
 			}

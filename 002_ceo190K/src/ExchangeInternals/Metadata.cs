@@ -30,7 +30,7 @@ namespace ceo190K {
 			RequestParameters values = new RequestParameters();
 			if (extraInfo != null) {
 				foreach (string key in extraInfo.Keys()) {
-					values.Add(key, extraInfo.p(key));
+					values.Add(key, extraInfo.Get(key));
 				}
 			}
 			return new ColumnInfo(ordinal, null, catalog, schema, table, table, name, name, DataTypeNames.A(typeName), AL.tm(size, 0), 0, 0, typeName,

@@ -78,7 +78,7 @@ namespace ceo190K {
 				string name = column.GetColumnName();
 				string alias = column.GetAlias();
 				if (!AL.fM(alias) && places.ContainsKey(name) && !places.ContainsKey(alias)) {
-					places.j(alias, places.p(name));
+					places.Put(alias, places.Get(name));
 				}
 			}
 		}

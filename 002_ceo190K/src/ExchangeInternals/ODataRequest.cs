@@ -153,7 +153,7 @@ namespace ceo190K {
 					if (places.ContainsKey(alias)) continue;
 					foreach (string prefix in new string[] { "content_properties_", "properties_", "d_results_", "value_", "" }) {
 						if (places.ContainsKey(prefix + key)) {
-							places.j(alias, places.p(prefix + key));
+							places.Put(alias, places.Get(prefix + key));
 							break;
 						}
 					}
@@ -165,7 +165,7 @@ namespace ceo190K {
 						: new string[] { "d_results_", "d_", "content_properties_", "properties_" };
 					foreach (string prefix in prefixes) {
 						if (name.StartsWith(prefix, StringComparison.OrdinalIgnoreCase) && !places.ContainsKey(name.Substring(prefix.Length))) {
-							places.j(name.Substring(prefix.Length), places.p(name));
+							places.Put(name.Substring(prefix.Length), places.Get(name));
 							break;
 						}
 					}
@@ -176,7 +176,7 @@ namespace ceo190K {
 				if (!AL.fM(text) && places != null && places.ContainsKey(name)) {
 					DateTime date = DateTime.Parse(text, CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal | DateTimeStyles.AssumeUniversal);
 					TimeZoneInfo zone = TimeZoneInfo.FindSystemTimeZoneById(ddg);
-					((ObjectList)output.nt())[Convert.ToInt32(places.p(name))] = TimeZoneInfo.ConvertTimeFromUtc(date, zone).ToString("yyyy-MM-dd'T'HH:mm:ss", CultureInfo.InvariantCulture);
+					((ObjectList)output.nt())[Convert.ToInt32(places.Get(name))] = TimeZoneInfo.ConvertTimeFromUtc(date, zone).ToString("yyyy-MM-dd'T'HH:mm:ss", CultureInfo.InvariantCulture);
 				}
 			}
 			if (!(count >= maxRows && maxRows > 0)) {

@@ -93,7 +93,7 @@ namespace ceo190K {
 		private void Add(OrderedNameMap columns) {
 			if (columns == null) return;
 			foreach (string path in columns.Keys()) {
-				map.j(Trim(path), columns.p(path));
+				map.Put(Trim(path), columns.Get(path));
 			}
 		}
 
@@ -181,10 +181,10 @@ namespace ceo190K {
 
 		/// <summary>A value at a path: to its mapped column, else to the row's column of its path, else kept for the rows.</summary>
 		private void Value(string path, string value) {
-			string column = (string)map.p(path);
+			string column = (string)map.Get(path);
 			if (row == null) {
 				if (column != null) {
-					outside.j(column, value);
+					outside.Put(column, value);
 				}
 				return;
 			}
@@ -204,9 +204,9 @@ namespace ceo190K {
 		/// <summary>Puts a value in a row at its column's place (aik), a new column at the end.</summary>
 		internal static void Set(OrderedNameMap aik, ObjectList values, string column, string value) {
 			if (!aik.ContainsKey(column)) {
-				aik.j(column, aik.o());
+				aik.Put(column, aik.Size());
 			}
-			int place = (int)aik.p(column);
+			int place = (int)aik.Get(column);
 			while (values.u() <= place) {
 				values.Add(null);
 			}
@@ -219,10 +219,10 @@ namespace ceo190K {
 				ObjectList values = (ObjectList)item;
 				if (outside != null) {
 					foreach (string name in outside.Keys()) {
-						Set(aik, values, name, Convert.ToString(outside.p(name)));
+						Set(aik, values, name, Convert.ToString(outside.Get(name)));
 					}
 				}
-				while (values.u() < aik.o()) {
+				while (values.u() < aik.Size()) {
 					values.Add(null);
 				}
 				OperationItem published = settings.qX();

@@ -38,7 +38,7 @@ namespace ceo190K {
 		public void C(bool value) { documentValues = value; }
 		public void cg(OrderedNameMap columns) {
 			foreach (string key in columns.Keys()) {
-				map.j(key, columns.p(key));
+				map.Put(key, columns.Get(key));
 			}
 		}
 		/// <summary>The content type: the text comes decoded, so it changes nothing here.</summary>
@@ -109,10 +109,10 @@ namespace ceo190K {
 		public void M(string value) { text += value; }
 
 		private void Value(string at, string value, bool element) {
-			string column = (string)map.p(at);
+			string column = (string)map.Get(at);
 			if (row == null) {
 				if (column != null) {
-					outside.j(column, value);
+					outside.Put(column, value);
 				}
 				return;
 			}

@@ -76,8 +76,8 @@ namespace ceo190K {
 					// as an error.
 					flag = response.IndexOf( "NoError" ) >= 0;
 					if ( !flag ) {
-						mappings.j( "/Envelope/Body/CreateFolderResponse/ResponseMessages/CreateFolderResponseMessage/ResponseCode", "ResponseCode" );
-						mappings.j( "/Envelope/Body/CreateFolderResponse/ResponseMessages/CreateFolderResponseMessage/MessageText", "MessageText" );
+						mappings.Put( "/Envelope/Body/CreateFolderResponse/ResponseMessages/CreateFolderResponseMessage/ResponseCode", "ResponseCode" );
+						mappings.Put( "/Envelope/Body/CreateFolderResponse/ResponseMessages/CreateFolderResponseMessage/MessageText", "MessageText" );
 						// The output prefix is cleared before the error fields are read, so the
 						// ResponseCode and MessageText lookups use the bare names.
 						output.o( "" );
@@ -91,8 +91,8 @@ namespace ceo190K {
 						"Folder"
 					};
 					folderIdPath = AL.mb( pathTemplate, values );
-					mappings.j( folderIdPath + "@Id", "FolderId" );
-					mappings.j( folderIdPath + "@ChangeKey", "ChangeKey" );
+					mappings.Put( folderIdPath + "@Id", "FolderId" );
+					mappings.Put( folderIdPath + "@ChangeKey", "ChangeKey" );
 					output.P( mappings, folderIdPath, false );
 					output.m( response );
 					output.I();
@@ -103,8 +103,8 @@ namespace ceo190K {
 					// is wrapped in WrappedOperationException.
 					flag = AL.fM( response ) || !( response.IndexOf( "<s:Fault>" ) > -1 );
 					if ( !flag ) {
-						mappings.j( "/Envelope/Body/Fault/faultcode", "ResponseCode" );
-						mappings.j( "/Envelope/Body/Fault/faultstring", "MessageText" );
+						mappings.Put( "/Envelope/Body/Fault/faultcode", "ResponseCode" );
+						mappings.Put( "/Envelope/Body/Fault/faultstring", "MessageText" );
 						output.o( "" );
 						output.P( mappings, "/Envelope/Body/Fault", false );
 						output.m( response );
@@ -291,8 +291,8 @@ namespace ceo190K {
 					}
 					flag = response.IndexOf( "NoError" ) >= 0;
 					if ( !flag ) {
-						mappings.j( "/Envelope/Body/CreateItemResponse/ResponseMessages/CreateItemResponseMessage/ResponseCode", "ResponseCode" );
-						mappings.j( "/Envelope/Body/CreateItemResponse/ResponseMessages/CreateItemResponseMessage/MessageText", "MessageText" );
+						mappings.Put( "/Envelope/Body/CreateItemResponse/ResponseMessages/CreateItemResponseMessage/ResponseCode", "ResponseCode" );
+						mappings.Put( "/Envelope/Body/CreateItemResponse/ResponseMessages/CreateItemResponseMessage/MessageText", "MessageText" );
 						output.o( "" );
 						output.P( mappings, "/Envelope/Body/CreateItemResponse/ResponseMessages/CreateItemResponseMessage", false );
 						output.m( response );
@@ -306,16 +306,16 @@ namespace ceo190K {
 						this.N( folderName )
 					};
 					itemIdPath = AL.mb( pathTemplate, pathValues );
-					mappings.j( itemIdPath + "@Id", "ItemId" );
-					mappings.j( itemIdPath + "@ChangeKey", "ChangeKey" );
+					mappings.Put( itemIdPath + "@Id", "ItemId" );
+					mappings.Put( itemIdPath + "@ChangeKey", "ChangeKey" );
 					output.P( mappings, itemIdPath, false );
 					output.m( response );
 					output.I();
 				} catch ( System.Exception error ) {
 					flag = AL.fM( response ) || !( response.IndexOf( "<s:Fault>" ) > -1 );
 					if ( !flag ) {
-						mappings.j( "/Envelope/Body/Fault/faultcode", "ResponseCode" );
-						mappings.j( "/Envelope/Body/Fault/faultstring", "MessageText" );
+						mappings.Put( "/Envelope/Body/Fault/faultcode", "ResponseCode" );
+						mappings.Put( "/Envelope/Body/Fault/faultstring", "MessageText" );
 						output.o( "" );
 						output.P( mappings, "/Envelope/Body/Fault", false );
 						output.m( response );
@@ -530,8 +530,8 @@ namespace ceo190K {
 					}
 					flag = response.IndexOf( "NoError" ) >= 0;
 					if ( !flag ) {
-						mappings.j( "/Envelope/Body/DeleteFolderResponse/ResponseMessages/DeleteFolderResponseMessage/ResponseCode", "ResponseCode" );
-						mappings.j( "/Envelope/Body/DeleteFolderResponse/ResponseMessages/DeleteFolderResponseMessage/MessageText", "MessageText" );
+						mappings.Put( "/Envelope/Body/DeleteFolderResponse/ResponseMessages/DeleteFolderResponseMessage/ResponseCode", "ResponseCode" );
+						mappings.Put( "/Envelope/Body/DeleteFolderResponse/ResponseMessages/DeleteFolderResponseMessage/MessageText", "MessageText" );
 						output.o( "" );
 						output.P( mappings, "/Envelope/Body/DeleteFolderResponse/ResponseMessages/DeleteFolderResponseMessage", false );
 						output.m( response );
@@ -540,16 +540,16 @@ namespace ceo190K {
 					}
 					// On success, the response class and response code attributes are returned as
 					// the result row.
-					mappings.j( "/Envelope/Body/DeleteFolderResponse/ResponseMessages/DeleteFolderResponseMessage@ResponseClass", "ResponseClass" );
-					mappings.j( "/Envelope/Body/DeleteFolderResponse/ResponseMessages/DeleteFolderResponseMessage@ResponseCode", "ResponseCode" );
+					mappings.Put( "/Envelope/Body/DeleteFolderResponse/ResponseMessages/DeleteFolderResponseMessage@ResponseClass", "ResponseClass" );
+					mappings.Put( "/Envelope/Body/DeleteFolderResponse/ResponseMessages/DeleteFolderResponseMessage@ResponseCode", "ResponseCode" );
 					output.P( mappings, "/Envelope/Body/DeleteFolderResponse/ResponseMessages/DeleteFolderResponseMessage", false );
 					output.m( response );
 					output.I();
 				} catch ( System.Exception error ) {
 					flag = AL.fM( response ) || !( response.IndexOf( "<s:Fault>" ) > -1 );
 					if ( !flag ) {
-						mappings.j( "/Envelope/Body/Fault/faultcode", "ResponseCode" );
-						mappings.j( "/Envelope/Body/Fault/faultstring", "MessageText" );
+						mappings.Put( "/Envelope/Body/Fault/faultcode", "ResponseCode" );
+						mappings.Put( "/Envelope/Body/Fault/faultstring", "MessageText" );
 						output.o( "" );
 						output.P( mappings, "/Envelope/Body/Fault", false );
 						output.m( response );

@@ -51,8 +51,8 @@ namespace ceo190K {
                     // in the response counts as success. Without it, the response code and message
                     // text of the first response message become the thrown error.
                     if (response.IndexOf("NoError") < 0) {
-                        mappings.j("/Envelope/Body/DeleteItemResponse/ResponseMessages/DeleteItemResponseMessage/ResponseCode", "ResponseCode");
-                        mappings.j("/Envelope/Body/DeleteItemResponse/ResponseMessages/DeleteItemResponseMessage/MessageText", "MessageText");
+                        mappings.Put("/Envelope/Body/DeleteItemResponse/ResponseMessages/DeleteItemResponseMessage/ResponseCode", "ResponseCode");
+                        mappings.Put("/Envelope/Body/DeleteItemResponse/ResponseMessages/DeleteItemResponseMessage/MessageText", "MessageText");
                         // The prefix is cleared so the error columns come out as bare ResponseCode
                         // and MessageText rather than with the "ews" prefix set above.
                         parser.o("");
@@ -63,8 +63,8 @@ namespace ceo190K {
                     }
                     // On success the result is taken from the attributes of the response message,
                     // which produces a single row.
-                    mappings.j("/Envelope/Body/DeleteItemResponse/ResponseMessages/DeleteItemResponseMessage@ResponseClass", "ResponseClass");
-                    mappings.j("/Envelope/Body/DeleteItemResponse/ResponseMessages/DeleteItemResponseMessage@ResponseCode", "ResponseCode");
+                    mappings.Put("/Envelope/Body/DeleteItemResponse/ResponseMessages/DeleteItemResponseMessage@ResponseClass", "ResponseClass");
+                    mappings.Put("/Envelope/Body/DeleteItemResponse/ResponseMessages/DeleteItemResponseMessage@ResponseCode", "ResponseCode");
                     parser.P(mappings, "/Envelope/Body/DeleteItemResponse/ResponseMessages/DeleteItemResponseMessage", false);
                     parser.m(response);
                     parser.I();
@@ -73,8 +73,8 @@ namespace ceo190K {
                     // holds a SOAP fault, the fault code and string replace the original
                     // exception, and the result is always wrapped in WrappedOperationException.
                     if (!AL.fM(response) && response.IndexOf("<s:Fault>") > -1) {
-                        mappings.j("/Envelope/Body/Fault/faultcode", "ResponseCode");
-                        mappings.j("/Envelope/Body/Fault/faultstring", "MessageText");
+                        mappings.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
+                        mappings.Put("/Envelope/Body/Fault/faultstring", "MessageText");
                         parser.o("");
                         parser.P(mappings, "/Envelope/Body/Fault", false);
                         parser.m(response);

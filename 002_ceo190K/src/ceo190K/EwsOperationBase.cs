@@ -271,14 +271,14 @@ namespace ceo190K
                 XmlItemReader recurRule = new XmlItemReader(updateProperties);
                 if (type.Equals("Calendar"))
                 {
-                    seData.j("", "rec_type");
-                    seData.j("", "rec_dur");
+                    seData.Put("", "rec_type");
+                    seData.Put("", "rec_dur");
                     recurRule.P(seData, "", false);
                 }
                 else if (type.Equals("Tasks"))
                 {
-                    seData.j("", "rec_type");
-                    seData.j("", "rec_dur");
+                    seData.Put("", "rec_type");
+                    seData.Put("", "rec_dur");
                     recurRule.P(seData, "", false);
                 }
             }

@@ -160,7 +160,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
         ){
                 
         if(!columnNames.ContainsKey(val_column)){
-          columnNames.j(val_column.ToLower(),val_column);
+          columnNames.Put(val_column.ToLower(),val_column);
         }
         
 			//there is certain columns that are 'special', such as recurrence related data and use a qualifier e.g. recType 
@@ -402,7 +402,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
           string name=(string)elements.m(position);//the xml items are 4 prefixed 
           name=StringHelpers.Substring(name,4);//remove leading ews:
           if(columnNames.ContainsKey(name)){
-						string column=(string)columnNames.p(name);
+						string column=(string)columnNames.Get(name);
 						string value="";
             // A repeated element is published as several "column#" values instead of a single
             // value.
@@ -561,7 +561,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     }else{
       // The column is found through xpathIndex and then columnNames, so the key must match one
       // that was registered in R().
-      return (string)columnNames.p(xpathIndex.Get(key));
+      return (string)columnNames.Get(xpathIndex.Get(key));
     }
   
   }

@@ -65,8 +65,8 @@ namespace ceo190K {
                     // The text "NoError" anywhere in the body is treated as success; otherwise the
                     // code and message of the first response message are thrown.
                     if (response.IndexOf("NoError") < 0) {
-                        mappings.j(ResponseMessagePath + "/ResponseCode", "ResponseCode");
-                        mappings.j(ResponseMessagePath + "/MessageText", "MessageText");
+                        mappings.Put(ResponseMessagePath + "/ResponseCode", "ResponseCode");
+                        mappings.Put(ResponseMessagePath + "/MessageText", "MessageText");
                         parser.o("");
                         parser.P(mappings, ResponseMessagePath, false);
                         parser.m(response);
@@ -75,9 +75,9 @@ namespace ceo190K {
                     }
                     // The paging attributes on RootFolder are emitted as their own row before the
                     // folder rows. IndexedPagingOffset is the offset to pass back as nextpage.
-                    mappings.j(RootFolderPath + "@TotalItemsInView", "TotalItemsInView");
-                    mappings.j(RootFolderPath + "@IncludesLastItemInRange", "IncludesLastItemInRange");
-                    mappings.j(RootFolderPath + "@IndexedPagingOffset", "IndexedPagingOffset");
+                    mappings.Put(RootFolderPath + "@TotalItemsInView", "TotalItemsInView");
+                    mappings.Put(RootFolderPath + "@IncludesLastItemInRange", "IncludesLastItemInRange");
+                    mappings.Put(RootFolderPath + "@IndexedPagingOffset", "IndexedPagingOffset");
                     parser.P(mappings, RootFolderPath, false);
                     parser.m(response);
                     parser.I();
@@ -100,9 +100,9 @@ namespace ceo190K {
                             // keep the suffix in their column name.
                             if (fieldName.IndexOf("_Aggregate") > -1) {
                                 fieldXPath = fieldXPath.Replace("_Aggregate", "");
-                                aggregateMappings.j(RootFolderPath + fieldXPath, "ews:" + fieldName);
+                                aggregateMappings.Put(RootFolderPath + fieldXPath, "ews:" + fieldName);
                             } else {
-                                mappings.j(RootFolderPath + fieldXPath, "ews:" + fieldName);
+                                mappings.Put(RootFolderPath + fieldXPath, "ews:" + fieldName);
                             }
                         }
                         parser.S(aggregateMappings);
@@ -114,8 +114,8 @@ namespace ceo190K {
                     // Replacing mappings here may add to ones left over from a folder pass; only
                     // the fault rows taken with Y are used.
                     if (!AL.fM(response) && response.IndexOf("<s:Fault>") > -1) {
-                        mappings.j("/Envelope/Body/Fault/faultcode", "ResponseCode");
-                        mappings.j("/Envelope/Body/Fault/faultstring", "MessageText");
+                        mappings.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
+                        mappings.Put("/Envelope/Body/Fault/faultstring", "MessageText");
                         parser.o("");
                         parser.P(mappings, "/Envelope/Body/Fault", false);
                         parser.m(response);

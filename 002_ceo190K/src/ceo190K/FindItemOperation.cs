@@ -117,8 +117,8 @@ namespace ceo190K  {
 				// Check if the call was successful or if we encountered an error
 				if (response.IndexOf("NoError") < 0) {
 					String responsePath = "/Envelope/Body/FindItemResponse/ResponseMessages/FindItemResponseMessage";
-					mappings.j(responsePath + "/ResponseCode", "ResponseCode");
-					mappings.j(responsePath + "/MessageText", "MessageText");
+					mappings.Put(responsePath + "/ResponseCode", "ResponseCode");
+					mappings.Put(responsePath + "/MessageText", "MessageText");
 					parser.o("");
 					parser.P(mappings, responsePath, false);
 					parser.m(response);
@@ -127,9 +127,9 @@ namespace ceo190K  {
 				}
 				// The first pass returns only the RootFolder paging attributes, so callers can
 				// work out whether more pages remain.
-				mappings.j("/Envelope/Body/FindItemResponse/ResponseMessages/FindItemResponseMessage/RootFolder@TotalItemsInView", "TotalItemsInView");
-				mappings.j("/Envelope/Body/FindItemResponse/ResponseMessages/FindItemResponseMessage/RootFolder@IncludesLastItemInRange", "IncludesLastItemInRange");
-				mappings.j("/Envelope/Body/FindItemResponse/ResponseMessages/FindItemResponseMessage/RootFolder@IndexedPagingOffset", "IndexedPagingOffset");
+				mappings.Put("/Envelope/Body/FindItemResponse/ResponseMessages/FindItemResponseMessage/RootFolder@TotalItemsInView", "TotalItemsInView");
+				mappings.Put("/Envelope/Body/FindItemResponse/ResponseMessages/FindItemResponseMessage/RootFolder@IncludesLastItemInRange", "IncludesLastItemInRange");
+				mappings.Put("/Envelope/Body/FindItemResponse/ResponseMessages/FindItemResponseMessage/RootFolder@IndexedPagingOffset", "IndexedPagingOffset");
 				parser.P(mappings, "/Envelope/Body/FindItemResponse/ResponseMessages/FindItemResponseMessage/RootFolder", false);
 				parser.m(response);
 				parser.I();
@@ -149,8 +149,8 @@ namespace ceo190K  {
 				// SOAP faults come with a non-NoError body, so they are checked first to replace
 				// the generic exception with the server's fault code and text.
 				if (!AL.fM(response) && (response.IndexOf("<s:Fault>") > -1)) {
-					mappings.j("/Envelope/Body/Fault/faultcode", "ResponseCode");
-					mappings.j("/Envelope/Body/Fault/faultstring", "MessageText");
+					mappings.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
+					mappings.Put("/Envelope/Body/Fault/faultstring", "MessageText");
 					parser.o("");
 					parser.P(mappings, "/Envelope/Body/Fault", false);
 					parser.m(response);

@@ -73,27 +73,27 @@ namespace ceo190K  {
 				// Check if the call was successful or if we encountered an error
 				if (response.IndexOf("NoError") < 0) {
 					String responsePath = "/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage";
-					mappings.j(responsePath + "/ResponseCode", "ResponseCode");
-					mappings.j(responsePath + "/MessageText", "MessageText");
+					mappings.Put(responsePath + "/ResponseCode", "ResponseCode");
+					mappings.Put(responsePath + "/MessageText", "MessageText");
 					parser.o("");
 					parser.P(mappings, responsePath, false);
 					parser.m(response);
 					SimpleList<OperationItem> rows = parser.Y();
 					throw new OperationException("ExchangeError [" + rows.FP(0).nX("ResponseCode") + "]", rows.FP(0).nX("MessageText"));
 				}
-				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage@ResponseClass", "ResponseClass");
-				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/ResponseCode", "ResponseCode");
+				mappings.Put("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage@ResponseClass", "ResponseClass");
+				mappings.Put("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/ResponseCode", "ResponseCode");
 
-				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/AttachmentId@Id", "AttachmentId");
-				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/Name", "Name");
-				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/ContentType", "ContentType");
-				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/ContentId", "ContentId");
-				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/ContentLocation", "ContentLocation");
-				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/Size", "Size");
-				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/LastModifiedTime", "LastModifiedTime");
-				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/IsInline", "IsInline");
-				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/IsContactPhoto", "IsContactPhoto");
-				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/Content", "Content");
+				mappings.Put("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/AttachmentId@Id", "AttachmentId");
+				mappings.Put("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/Name", "Name");
+				mappings.Put("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/ContentType", "ContentType");
+				mappings.Put("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/ContentId", "ContentId");
+				mappings.Put("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/ContentLocation", "ContentLocation");
+				mappings.Put("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/Size", "Size");
+				mappings.Put("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/LastModifiedTime", "LastModifiedTime");
+				mappings.Put("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/IsInline", "IsInline");
+				mappings.Put("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/IsContactPhoto", "IsContactPhoto");
+				mappings.Put("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/Content", "Content");
 				parser.P(mappings, "/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment", false);
 				parser.m(response);
 				parser.I();
@@ -134,8 +134,8 @@ namespace ceo190K  {
 			}
 			catch (System.Exception ex) {
 				if (!AL.fM(response) && (response.IndexOf("<s:Fault>") > -1)) {
-					mappings.j("/Envelope/Body/Fault/faultcode", "ResponseCode");
-					mappings.j("/Envelope/Body/Fault/faultstring", "MessageText");
+					mappings.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
+					mappings.Put("/Envelope/Body/Fault/faultstring", "MessageText");
 					parser.o("");
 					parser.P(mappings, "/Envelope/Body/Fault", false);
 					parser.m(response);

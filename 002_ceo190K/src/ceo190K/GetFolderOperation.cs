@@ -58,8 +58,8 @@ namespace ceo190K  {
 
 				// Check if the call was successful or if we encountered an error
 				if (response.IndexOf("NoError") < 0) {
-					mappings.j(ResponsePath + "/ResponseCode", "ResponseCode");
-					mappings.j(ResponsePath + "/MessageText", "MessageText");
+					mappings.Put(ResponsePath + "/ResponseCode", "ResponseCode");
+					mappings.Put(ResponsePath + "/MessageText", "MessageText");
 					parser.o("");
 					parser.P(mappings, ResponsePath, false);
 					parser.m(response);
@@ -86,10 +86,10 @@ namespace ceo190K  {
 						// Check to see if this is an additional Calculated column (used to accumulate data for another query, _Aggregate)
 						if (fieldName.IndexOf("_Aggregate") > -1) {
 							xpath = xpath.Replace("_Aggregate", "");
-							aggregateMappings.j(ResponsePath + xpath, "ews:" + fieldName);
+							aggregateMappings.Put(ResponsePath + xpath, "ews:" + fieldName);
 						}
 						else {
-							mappings.j(ResponsePath + xpath, "ews:" + fieldName);
+							mappings.Put(ResponsePath + xpath, "ews:" + fieldName);
 						}
 					}
 					parser.S(aggregateMappings);
@@ -100,8 +100,8 @@ namespace ceo190K  {
 			}
 			catch (System.Exception ex) {
 				if (!AL.fM(response) && (response.IndexOf("<s:Fault>") > -1)) {
-					mappings.j("/Envelope/Body/Fault/faultcode", "ResponseCode");
-					mappings.j("/Envelope/Body/Fault/faultstring", "MessageText");
+					mappings.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
+					mappings.Put("/Envelope/Body/Fault/faultstring", "MessageText");
 					parser.o("");
 					parser.P(mappings, "/Envelope/Body/Fault", false);
 					parser.m(response);

@@ -183,8 +183,8 @@ namespace ceo190K
             // 2007, 2010, and 2013
             if (!(fullResponse.IndexOf("NoError") >= 0))
             {
-               fieldXPathsByXPath.j("/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage/ResponseCode", "ResponseCode");
-               fieldXPathsByXPath.j("/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage/MessageText", "MessageText");
+               fieldXPathsByXPath.Put("/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage/ResponseCode", "ResponseCode");
+               fieldXPathsByXPath.Put("/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage/MessageText", "MessageText");
                writer.o("");
                writer.P(fieldXPathsByXPath, "/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage", false);
                writer.m(fullResponse);
@@ -268,7 +268,7 @@ namespace ceo190K
                 if (fieldName.IndexOf("_Aggregate") > -1)
                 {
                     fieldOtherXPath = fieldOtherXPath.Replace("_Aggregate", "");
-                    fieldXPathsByAggregateName.j("/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage" + fieldOtherXPath, "ews:" + fieldName);
+                    fieldXPathsByAggregateName.Put("/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage" + fieldOtherXPath, "ews:" + fieldName);
                     continue;
                 }
 
@@ -277,11 +277,11 @@ namespace ceo190K
                 if (fieldOtherXPath.IndexOf("#") > -1)
                 {
                     fieldOtherXPath = fieldOtherXPath.Replace("#", "");
-                    fieldXPathsByMimeContent.j("/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage" + fieldOtherXPath, "ews:" + fieldName);
+                    fieldXPathsByMimeContent.Put("/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage" + fieldOtherXPath, "ews:" + fieldName);
                     continue;
                 }
 
-             fieldXPathsByXPath.j(
+             fieldXPathsByXPath.Put(
                 "/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage" +
                 fieldOtherXPath, "ews:" + fieldName);
 
@@ -315,8 +315,8 @@ namespace ceo190K
             // faultcode and faultstring. Any exception is then wrapped in WrappedOperationException.
             if ( !AL.fM(fullResponse) && fullResponse.IndexOf("<s:Fault>") > -1)
             {
-               fieldXPathsByXPath.j("/Envelope/Body/Fault/faultcode", "ResponseCode");
-               fieldXPathsByXPath.j("/Envelope/Body/Fault/faultstring", "MessageText");
+               fieldXPathsByXPath.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
+               fieldXPathsByXPath.Put("/Envelope/Body/Fault/faultstring", "MessageText");
                writer.o("");
                writer.P(fieldXPathsByXPath, "/Envelope/Body/Fault", false);
                writer.m(fullResponse);

@@ -69,10 +69,10 @@ namespace ceo190K
                 // see if there's a response error
                 if (!(responseString.IndexOf("NoError") >= 0))
                 {
-                    fieldXPathsByXPath.j("/Envelope/Body/Fault/detail/ErrorCode", "FaultCode");
-                    fieldXPathsByXPath.j("/Envelope/Body/Fault/faultstring", "FaultString");
-                    fieldXPathsByXPath.j("/Envelope/Body/GetUserOofSettingsResponse/ResponseMessage/ResponseCode", "ResponseCode");
-                    fieldXPathsByXPath.j("/Envelope/Body/GetUserOofSettingsResponse/ResponseMessage/MessageText", "MessageText");
+                    fieldXPathsByXPath.Put("/Envelope/Body/Fault/detail/ErrorCode", "FaultCode");
+                    fieldXPathsByXPath.Put("/Envelope/Body/Fault/faultstring", "FaultString");
+                    fieldXPathsByXPath.Put("/Envelope/Body/GetUserOofSettingsResponse/ResponseMessage/ResponseCode", "ResponseCode");
+                    fieldXPathsByXPath.Put("/Envelope/Body/GetUserOofSettingsResponse/ResponseMessage/MessageText", "MessageText");
                     writer.o("");
                     // The root base path is used here because the two error shapes sit under
                     // different elements.
@@ -99,12 +99,12 @@ namespace ceo190K
                     throw new OperationException(errorString, faultString);
                 }
 
-                fieldXPathsByXPath.j("/Envelope/Body/GetUserOofSettingsResponse/OofSettings/OofState", "OofState");
-                fieldXPathsByXPath.j("/Envelope/Body/GetUserOofSettingsResponse/OofSettings/ExternalAudience", "ExternalAudience");
-                fieldXPathsByXPath.j("/Envelope/Body/GetUserOofSettingsResponse/OofSettings/Duration/StartTime", "StartTime");
-                fieldXPathsByXPath.j("/Envelope/Body/GetUserOofSettingsResponse/OofSettings/Duration/EndTime", "EndTime");
-                fieldXPathsByXPath.j("/Envelope/Body/GetUserOofSettingsResponse/OofSettings/InternalReply/Message", "InternalReply");
-                fieldXPathsByXPath.j("/Envelope/Body/GetUserOofSettingsResponse/OofSettings/ExternalReply/Message", "ExternalReply");
+                fieldXPathsByXPath.Put("/Envelope/Body/GetUserOofSettingsResponse/OofSettings/OofState", "OofState");
+                fieldXPathsByXPath.Put("/Envelope/Body/GetUserOofSettingsResponse/OofSettings/ExternalAudience", "ExternalAudience");
+                fieldXPathsByXPath.Put("/Envelope/Body/GetUserOofSettingsResponse/OofSettings/Duration/StartTime", "StartTime");
+                fieldXPathsByXPath.Put("/Envelope/Body/GetUserOofSettingsResponse/OofSettings/Duration/EndTime", "EndTime");
+                fieldXPathsByXPath.Put("/Envelope/Body/GetUserOofSettingsResponse/OofSettings/InternalReply/Message", "InternalReply");
+                fieldXPathsByXPath.Put("/Envelope/Body/GetUserOofSettingsResponse/OofSettings/ExternalReply/Message", "ExternalReply");
                 // StartTime and EndTime are read from the Duration element, so they appear in the
                 // row only when the server returns a duration.
                 writer.P(fieldXPathsByXPath, "/Envelope/Body/GetUserOofSettingsResponse/OofSettings", false);
@@ -118,8 +118,8 @@ namespace ceo190K
                 // caught exception, with faultcode as the code and faultstring as the text.
                 if (!AL.fM(responseString) && responseString.IndexOf("<s:Fault>") > -1)
                 {
-                    fieldXPathsByXPath.j("/Envelope/Body/Fault/faultcode", "ResponseCode");
-                    fieldXPathsByXPath.j("/Envelope/Body/Fault/faultstring", "MessageText");
+                    fieldXPathsByXPath.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
+                    fieldXPathsByXPath.Put("/Envelope/Body/Fault/faultstring", "MessageText");
                     writer.o("");
                     writer.P(fieldXPathsByXPath, "/Envelope/Body/Fault", false);
                     writer.m(responseString);

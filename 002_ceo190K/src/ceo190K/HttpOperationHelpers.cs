@@ -33,13 +33,13 @@ namespace ceo190K {
 		}
 		public static void u(OperationContext context, OrderedNameMap cookies) {
 			string allCookies = "";
-			KeyCursor names = cookies.N();
+			KeyCursor names = cookies.GetKeyCursor();
 			bool check;
 			while (names.nM()) {
 				string name = (string)names.nd();
-				check = !(cookies.p(name) is ObjectList);
+				check = !(cookies.Get(name) is ObjectList);
 				if (!check) {
-					ObjectList values = (ObjectList)cookies.p(name);
+					ObjectList values = (ObjectList)cookies.Get(name);
 					for (int index = 0; index < values.u(); index++) {
 						string value = (string)values.B(index);
 						context.Ul("cookie:" + K(name) + "#", value);
@@ -47,7 +47,7 @@ namespace ceo190K {
 					}
 				}
 				else {
-					string value = (string)cookies.p(name);
+					string value = (string)cookies.Get(name);
 					context.Ul("cookie:" + K(name), value);
 					allCookies = allCookies + name + "=" + value + ";";
 				}
@@ -56,20 +56,20 @@ namespace ceo190K {
 			context.Ul("allcookies", allCookies);
 		}
 		public static void x(OperationContext context, OrderedNameMap headers) {
-			KeyCursor names = headers.N();
+			KeyCursor names = headers.GetKeyCursor();
 			bool check;
 			while (names.nM()) {
 				string name = (string)names.nd();
-				check = !(headers.p(name) is ObjectList);
+				check = !(headers.Get(name) is ObjectList);
 				if (!check) {
-					ObjectList values = (ObjectList)headers.p(name);
+					ObjectList values = (ObjectList)headers.Get(name);
 					for (int index = 0; index < values.u(); index++) {
 						string value = (string)values.B(index);
 						context.Ul("header:" + K(name) + "#", value);
 					}
 				}
 				else {
-					string value = (string)headers.p(name);
+					string value = (string)headers.Get(name);
 					context.Ul("header:" + K(name), value);
 				}
 			}

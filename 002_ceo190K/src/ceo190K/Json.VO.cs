@@ -81,7 +81,7 @@ namespace ceo190K {
 
 		public virtual void K(OrderedNameMap columns) {
 			amc = this.W(columns, B);
-			I = columns != null && columns.o() > 0;
+			I = columns != null && columns.Size() > 0;
 		}
 
 		public virtual void M(string text) {
@@ -313,7 +313,7 @@ namespace ceo190K {
 					// A column name is renamed through amd when that applies; otherwise it gets
 					// the prefix, e.g. "id" becomes "p:id".
 					if (amh && amd.ContainsKey(name))
-						name = (string) this.amd.p(name);
+						name = (string) this.amd.Get(name);
 					else if (!AL.fM(columnPrefix))
 						name = columnPrefix + ":" + name;
 					aly.Add(name);
@@ -324,7 +324,7 @@ namespace ceo190K {
 				return true;
 			}
 			if (I && amc.ContainsKey(path)) {
-				amf.G(path, (string) amc.p(path), value);
+				amf.G(path, (string) amc.Get(path), value);
 				return true;
 			}
 			if (amf.N() && (structure.j() || structure.E())) {
@@ -379,15 +379,15 @@ namespace ceo190K {
 					if (columnMapping == VO.P) {
 						OrderedNameMap ordinals = new OrderedNameMap();
 						for (int i = 0; i < aly.V(); i++) {
-							ordinals.j(aly.H(i), i); // All values will be mapped by ordinal
+							ordinals.Put(aly.H(i), i); // All values will be mapped by ordinal
 						}
 						if (I && amf.o().o() > aly.V()) {
-							KeyCursor keys = amc.N();
+							KeyCursor keys = amc.GetKeyCursor();
 							while (keys.nM()) {
 								string key = (string) keys.nd();
-								string column = (B) ? ((string)amc.p(key)).ToLower() : ((string)amc.p(key));
+								string column = (B) ? ((string)amc.Get(key)).ToLower() : ((string)amc.Get(key));
 								if (amf.o().ContainsKey(column))
-									ordinals.j(column, (int)amf.o().p(column));
+									ordinals.Put(column, (int)amf.o().p(column));
 							}
 						}
 						row.nk(ordinals);
@@ -411,12 +411,12 @@ namespace ceo190K {
 		private string FindRowPath(string path) {
 			string rowPath;
 			if (L.ContainsKey(path))
-				rowPath = (string) L.p(path);
+				rowPath = (string) L.Get(path);
 			else {
 				if (AL.Wm(v, path)) {
 					// Cached in L so each path is matched to the row path only once.
 					if (v.EndsWith(VL.V) && !L(path, v)) {
-						L.j(path, v);
+						L.Put(path, v);
 						return v;
 					}
 				}

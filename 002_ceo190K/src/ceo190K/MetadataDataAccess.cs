@@ -1016,7 +1016,7 @@ namespace ceo190K {
 				// tablesViewsColumnIndex is only set inside GetTablesViewsMetadata. ExecuteQuery
 				// reaches this through GetColumns for a named table, which builds the index before
 				// any row is made.
-				ObjectList values = new ObjectList(tablesViewsColumnIndex.o());
+				ObjectList values = new ObjectList(tablesViewsColumnIndex.Size());
 				EvdeFen.Sql.TableInfo info = tables.j(i);
 				values.Add(info.GetCatalogName());
 				values.Add(info.GetSchemaName());
@@ -1552,7 +1552,7 @@ namespace ceo190K {
 					tablesViewsColumnIndex = new OrderedNameMap();
 					for (int i = 0; i < ordinal; i++)
 					{
-						tablesViewsColumnIndex.j(tablesViewsColumns.FP(i).GetColumnName().ToLower(), i);
+						tablesViewsColumnIndex.Put(tablesViewsColumns.FP(i).GetColumnName().ToLower(), i);
 					}
 				}
 			}
@@ -1694,7 +1694,7 @@ namespace ceo190K {
 			list.Add(MetadataColumns.w(catalog, schema, table, "IsHidden", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
 			list.Add(MetadataColumns.w(catalog, schema, table, "IsArray", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
 			OrderedNameMap extraInfo = new OrderedNameMap();
-			extraInfo.j("IsPseudoColumn", "true");
+			extraInfo.Put("IsPseudoColumn", "true");
 			// Only this column carries IsPseudoColumn extra info, so row filtering in
 			// GetColumnRows treats it as a pseudo column.
 			list.Add(MetadataColumns.U(catalog, schema, table, "IsPseudoColumn", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false, false, null, extraInfo));

@@ -118,11 +118,11 @@ namespace ceo190K
 
             // Reading ResponseClass together with ResponseCode lets a failed move come back as row
             // data instead of an exception. ItemId and ChangeKey are read only from Message items.
-            fieldXPathsByXPath.j("/Envelope/Body/MoveItemResponse/ResponseMessages/MoveItemResponseMessage@ResponseClass", "ResponseClass");
-            fieldXPathsByXPath.j("/Envelope/Body/MoveItemResponse/ResponseMessages/MoveItemResponseMessage/ResponseCode", "ResponseCode");
-            fieldXPathsByXPath.j("/Envelope/Body/MoveItemResponse/ResponseMessages/MoveItemResponseMessage/MessageText", "MessageText");
-            fieldXPathsByXPath.j("/Envelope/Body/MoveItemResponse/ResponseMessages/MoveItemResponseMessage/Items/Message/ItemId@Id", "ItemId");
-            fieldXPathsByXPath.j("/Envelope/Body/MoveItemResponse/ResponseMessages/MoveItemResponseMessage/Items/Message/ItemId@ChangeKey", "ChangeKey");
+            fieldXPathsByXPath.Put("/Envelope/Body/MoveItemResponse/ResponseMessages/MoveItemResponseMessage@ResponseClass", "ResponseClass");
+            fieldXPathsByXPath.Put("/Envelope/Body/MoveItemResponse/ResponseMessages/MoveItemResponseMessage/ResponseCode", "ResponseCode");
+            fieldXPathsByXPath.Put("/Envelope/Body/MoveItemResponse/ResponseMessages/MoveItemResponseMessage/MessageText", "MessageText");
+            fieldXPathsByXPath.Put("/Envelope/Body/MoveItemResponse/ResponseMessages/MoveItemResponseMessage/Items/Message/ItemId@Id", "ItemId");
+            fieldXPathsByXPath.Put("/Envelope/Body/MoveItemResponse/ResponseMessages/MoveItemResponseMessage/Items/Message/ItemId@ChangeKey", "ChangeKey");
 
             // 2007, 2010 and 2013
             writer.P(fieldXPathsByXPath, "/Envelope/Body/MoveItemResponse/ResponseMessages/MoveItemResponseMessage",false);
@@ -134,8 +134,8 @@ namespace ceo190K
          {
             if ( !AL.fM(responseString) && responseString.IndexOf("<s:Fault>") > -1)
             {
-               fieldXPathsByXPath.j("/Envelope/Body/Fault/faultcode", "ResponseCode");
-               fieldXPathsByXPath.j("/Envelope/Body/Fault/faultstring", "MessageText");
+               fieldXPathsByXPath.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
+               fieldXPathsByXPath.Put("/Envelope/Body/Fault/faultstring", "MessageText");
                writer.o("");
                writer.P(fieldXPathsByXPath, "/Envelope/Body/Fault",false);
                writer.m(responseString);

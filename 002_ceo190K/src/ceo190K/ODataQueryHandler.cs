@@ -513,7 +513,7 @@ namespace ceo190K {
             if (isFirstPage && parser != null && result.ne()) {
                 OrderedNameMap values = (OrderedNameMap)result.nc();
                 if (values.ContainsKey("odata:count") && !values.ContainsKey("count"))
-                    values.j("count", values.p("odata:count"));
+                    values.Put("count", values.Get("odata:count"));
                 QueryHelpers.TG(result, parser.GetStatement().GetColumns());
             }
             pageIndex++;

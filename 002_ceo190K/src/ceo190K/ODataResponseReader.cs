@@ -362,13 +362,13 @@ namespace ceo190K {
             this.gg();
         }
         private void AddIdPaths(OrderedNameMap map, string path) {
-            map.j(path + "/__metadata/uri", "id");
-            map.j(path + "/__metadata/id", "id");
-            map.j(path + "/[@odata.id]", "id");
+            map.Put(path + "/__metadata/uri", "id");
+            map.Put(path + "/__metadata/id", "id");
+            map.Put(path + "/[@odata.id]", "id");
         }
         private void AddEtagPaths(OrderedNameMap map, string path) {
-            map.j(path + "/__metadata/etag", "entry:entry_etag");
-            map.j(path + "/[@odata.etag]", "entry:entry_etag");
+            map.Put(path + "/__metadata/etag", "entry:entry_etag");
+            map.Put(path + "/[@odata.etag]", "entry:entry_etag");
         }
         /// <summary>
         /// When subPaths has entries, the etag, id and collection mappings are attached to the
@@ -391,7 +391,7 @@ namespace ceo190K {
                     if (collections != null) {
                         foreach (string collection in collections) {
                             name = collection;
-                            collectionMap.j(path + "/" + name, name);
+                            collectionMap.Put(path + "/" + name, name);
                         }
                     }
                 }
@@ -415,7 +415,7 @@ namespace ceo190K {
                     if (collections != null) {
                         foreach (string collection in collections) {
                             name = collection;
-                            collectionMap.j(path + "/content/properties/" + name, name);
+                            collectionMap.Put(path + "/content/properties/" + name, name);
                         }
                     }
                 }
@@ -514,7 +514,7 @@ namespace ceo190K {
                             // For a singleton parent, the custom element map is prefixed with
                             // "/json/" and applied before the "/json/d/" paths are added.
                             for (int index = 0; index < settings.ni("elementmap:path"); index++) {
-                                map.j("/json/" + settings.Un("elementmap:path", index), settings.Un("elementmap:name", index));
+                                map.Put("/json/" + settings.Un("elementmap:path", index), settings.Un("elementmap:name", index));
                             }
                             this.AddEntryPaths(map, repeatPaths, subPaths, collectionMap, collections);
                             if (this.navigationType.Equals("Collection")) {
@@ -531,13 +531,13 @@ namespace ceo190K {
                 // Next-link and count paths cover each layout ("d/__next", "odata.nextLink",
                 // "@odata.nextLink" and the count variants), so paging and counts are picked up
                 // from any version's response.
-                map.j("/json/d/[@odata.etag]", "entry_etag");
-                map.j("/json/d/__next", "meta:nextpage");
-                map.j("/json/[odata.nextLink]", "meta:nextpage");
-                map.j("/json/[@odata.nextLink]", "meta:nextpage");
-                map.j("/json/d/__count", "odata:count");
-                map.j("/json/[odata.count]", "odata:count");
-                map.j("/json/[@odata.count]", "odata:count");
+                map.Put("/json/d/[@odata.etag]", "entry_etag");
+                map.Put("/json/d/__next", "meta:nextpage");
+                map.Put("/json/[odata.nextLink]", "meta:nextpage");
+                map.Put("/json/[@odata.nextLink]", "meta:nextpage");
+                map.Put("/json/d/__count", "odata:count");
+                map.Put("/json/[odata.count]", "odata:count");
+                map.Put("/json/[@odata.count]", "odata:count");
                 this.pagingReader.Q(subPaths);
                 this.pagingReader.j(collectionMap);
                 this.pagingReader.C(true);
@@ -570,29 +570,29 @@ namespace ceo190K {
                     }
                 }
                 this.AddEntryPaths(map, repeatPaths, subPaths, collectionMap, collections);
-                map.j("/json/d/[@odata.etag]", "entry_etag");
-                map.j("/json/d/__next", "meta:nextpage");
-                map.j("/json/[odata.nextLink]", "meta:nextpage");
-                map.j("/json/[@odata.nextLink]", "meta:nextpage");
-                map.j("/json/d/__count", "odata:count");
-                map.j("/json/[odata.count]", "odata:count");
-                map.j("/json/[@odata.count]", "odata:count");
+                map.Put("/json/d/[@odata.etag]", "entry_etag");
+                map.Put("/json/d/__next", "meta:nextpage");
+                map.Put("/json/[odata.nextLink]", "meta:nextpage");
+                map.Put("/json/[@odata.nextLink]", "meta:nextpage");
+                map.Put("/json/d/__count", "odata:count");
+                map.Put("/json/[odata.count]", "odata:count");
+                map.Put("/json/[@odata.count]", "odata:count");
                 // Outside navigation mode, collection mappings are merged into the main map, since
                 // jsonReader takes only one map.
-                KeyCursor iterator = collectionMap.N();
+                KeyCursor iterator = collectionMap.GetKeyCursor();
                 while (iterator.nM()) {
                     string path = (string)iterator.nd();
-                    map.j(path, collectionMap.p(path));
+                    map.Put(path, collectionMap.Get(path));
                 }
                 for (int index = 0; index < settings.ni("elementmap:path"); index++) {
-                    map.j("/json/" + settings.Un("elementmap:path", index), settings.Un("elementmap:name", index));
+                    map.Put("/json/" + settings.Un("elementmap:path", index), settings.Un("elementmap:name", index));
                 }
                 // The repeat-name element map is built only when "setrepeatnameelementmap"
                 // converts to true.
                 if (AL.tH(dfv.nU("setrepeatnameelementmap"), false)) {
                     OrderedNameMap repeatNameMap = new OrderedNameMap();
                     for (int index = 0; index < settings.ni("repeatnameelementmap:path"); index++) {
-                        repeatNameMap.j("/json/" + settings.Un("repeatnameelementmap:path", index), settings.Un("repeatnameelementmap:name", index));
+                        repeatNameMap.Put("/json/" + settings.Un("repeatnameelementmap:path", index), settings.Un("repeatnameelementmap:name", index));
                     }
                     this.jsonReader.K(repeatNameMap);
                 }
@@ -607,7 +607,7 @@ namespace ceo190K {
         private static void AddRenamePaths(OperationContext settings, string prefix, OrderedNameMap map) {
             if (settings.ni("renamepath") > 0) {
                 for (int index = 0; index < settings.ni("renamepath"); index++) {
-                    map.j(prefix + settings.Un("renamepath", index), settings.Un("rename", index));
+                    map.Put(prefix + settings.Un("renamepath", index), settings.Un("rename", index));
                 }
             }
         }
@@ -631,8 +631,8 @@ namespace ceo190K {
             SimpleList<string> repeatPaths = new SimpleList<string>();
             SimpleList<string> subPaths = new SimpleList<string>();
             // Feed-level links are captured as link_rel and link_href columns.
-            map.j("/feed/link@rel", "link_rel");
-            map.j("/feed/link@href", "link_href");
+            map.Put("/feed/link@rel", "link_rel");
+            map.Put("/feed/link@href", "link_href");
             if (!AL.fM(settings.nU("repeatpath"))) {
                 repeatPaths.Add(settings.nU("repeatpath"));
             } else {
@@ -697,10 +697,10 @@ namespace ceo190K {
             this.AddXmlCollectionPaths(repeatPaths, subPaths, collectionMap, collections);
             // Count may appear at the feed, inline or root level, so every location maps to
             // odata:count.
-            map.j("/feed/count", "odata:count");
-            map.j("/inline/count", "odata:count");
-            map.j("/inline/feed/count", "odata:count");
-            map.j("/count", "odata:count");
+            map.Put("/feed/count", "odata:count");
+            map.Put("/inline/count", "odata:count");
+            map.Put("/inline/feed/count", "odata:count");
+            map.Put("/count", "odata:count");
             this.xmlReader.S(collectionMap);
             this.xmlReader.G(subPaths);
             this.xmlReader.R(map, repeatPaths, true);
@@ -726,29 +726,29 @@ namespace ceo190K {
                 // new column's position so the url lines up with it. For example, with 3 columns
                 // before it, fullurl gets index 3 and the list is padded to 3 entries first.
                 if (!columns.ContainsKey("fullurl")) {
-                    columns.j("fullurl", columns.o());
-                    while (values.u() < columns.o() - 1) {
+                    columns.Put("fullurl", columns.Size());
+                    while (values.u() < columns.Size() - 1) {
                         values.Add(null);
                     }
                     values.Add(fullUrl);
                 }
-                KeyCursor iterator = headers.N();
+                KeyCursor iterator = headers.GetKeyCursor();
                 while (iterator.nM()) {
                     // Header rows start at index 1. The cookie row takes the index after the last
                     // header.
                     index++;
                     string name = (string)iterator.nd();
                     settings.qX().ch("odata:header_name", name, index);
-                    settings.qX().ch("odata:header_value", (string)headers.p(name), index);
+                    settings.qX().ch("odata:header_value", (string)headers.Get(name), index);
                 }
             }
             if (cookies != null) {
                 TextBuilder builder = new TextBuilder();
-                KeyCursor iterator = cookies.N();
+                KeyCursor iterator = cookies.GetKeyCursor();
                 while (iterator.nM()) {
                     string name = (string)iterator.nd();
                     // Cookies are joined as "name=value" pairs separated by "; ".
-                    builder.Append((builder.Length() > 0 ? "; " : "")).Append(name).Append("=").Append(cookies.p(name));
+                    builder.Append((builder.Length() > 0 ? "; " : "")).Append(name).Append("=").Append(cookies.Get(name));
                 }
                 index++;
                 settings.qX().ch("odata:header_name", "cookies", index);
@@ -828,11 +828,11 @@ namespace ceo190K {
             if (((nextPageBuilder.Length() > 0 || NextLink != null) && ail.u() > 0)) {
                 nextPageBuilder.Append((nextPageBuilder.Length() > 0 && NextLink != null ? "|" + NextLink : NextLink != null ? NextLink : ""));
                 int count = ((ObjectList)ail.x()).u();
-                while (count < aik.o()) {
+                while (count < aik.Size()) {
                     ((ObjectList)ail.x()).Add(null);
                     count++;
                 }
-                aik.j("meta:nextpage", aik.o());
+                aik.Put("meta:nextpage", aik.Size());
                 ((ObjectList)ail.x()).Add(nextPageBuilder.ToString());
             }
             // The row count is taken before the base reader is finished, so gg can tell whether

@@ -197,7 +197,7 @@ namespace ceo190K {
                     if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
                         request.A("accept","application/atom+xml,application/atomsvc+xml,application/xml");
                     }else if(dfx.Equals("JSON")) {
-                        request.Cy().j("accept","application/json");
+                        request.Cy().Put("accept","application/json");
                     }
 
                     AddVersionHeaders(request);
@@ -302,12 +302,12 @@ namespace ceo190K {
                     }
                     HttpExchange http = response.L;
                     if(http.F().ContainsKey("etag")) {
-                        dfv.Ul("entry:entry_etag",(string)http.F().p("etag"));
+                        dfv.Ul("entry:entry_etag",(string)http.F().Get("etag"));
                     }
 
                     if(http.W() == 204) {
                         if(http.F().ContainsKey("odata-entityid")) {
-                            dfv.Ul("id",(string)http.F().p("odata-entityid"));
+                            dfv.Ul("id",(string)http.F().Get("odata-entityid"));
                         }
                         dfv.qP();
                     }
@@ -561,10 +561,10 @@ namespace ceo190K {
                         JsonRowReader jsonReader = new JsonRowReader(dfv);
                         repeatPaths.Add("/json");
                         repeatPaths.Add("/json/value");
-                        columns.j("/json/url","uri");
-                        columns.j("/json/value/url","uri");
-                        columns.j("/json/[@odata.id]","uri");
-                        columns.j("/json/value/[@odata.id]","uri");
+                        columns.Put("/json/url","uri");
+                        columns.Put("/json/value/url","uri");
+                        columns.Put("/json/[@odata.id]","uri");
+                        columns.Put("/json/value/[@odata.id]","uri");
 
                         jsonReader.V(false);
                         jsonReader.ch(columns);
@@ -579,10 +579,10 @@ namespace ceo190K {
                         repeatPaths.Add("/feed/ref");
                         repeatPaths.Add("/ref");
 
-                        columns.j("/links/uri","uri");
-                        columns.j("/uri","uri");
-                        columns.j("/ref@id","uri");
-                        columns.j("/feed/ref@id","uri");
+                        columns.Put("/links/uri","uri");
+                        columns.Put("/uri","uri");
+                        columns.Put("/ref@id","uri");
+                        columns.Put("/feed/ref@id","uri");
 
                         xmlReader.C(false);
                         xmlReader.cg(columns);

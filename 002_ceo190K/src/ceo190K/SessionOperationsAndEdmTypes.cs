@@ -24,9 +24,9 @@ namespace ceo190K {
       TextBuilder cookies = new TextBuilder();
       OrderedNameMap cookieStore = T.k();
 
-      for (KeyCursor keys = cookieStore.N(); keys.nM(); ) {
+      for (KeyCursor keys = cookieStore.GetKeyCursor(); keys.nM(); ) {
         String key = (String) keys.nd();
-        cookies.Append(((cookies.Length() > 0) ? "\r\n" : "")).Append(key + "=" + cookieStore.p(key));
+        cookies.Append(((cookies.Length() > 0) ? "\r\n" : "")).Append(key + "=" + cookieStore.Get(key));
       }
       context.Ul("cookies", cookies.ToString());
 

@@ -271,10 +271,10 @@ namespace ceo190K {
 				for (int index = 0; index < entities.V(); index++) {
 					// Attributes copied from the service document go out first, so the fixed
 					// columns below overwrite any with the same name.
-					KeyCursor attributeNames = entities.j(index).p.N();
+					KeyCursor attributeNames = entities.j(index).p.GetKeyCursor();
 					while (attributeNames.nM()) {
 						string key = (string)attributeNames.nd();
-						string value = (string)entities.j(index).p.p(key);
+						string value = (string)entities.j(index).p.Get(key);
 						SetValue(key, value);
 					}
 					SetValue("href", entities.j(index).P);
@@ -292,23 +292,23 @@ namespace ceo190K {
 					// after the last header, e.g. three headers put cookies at 4.
 					int position = 0;
 					if (headers != null) {
-						KeyCursor headerNames = headers.N();
+						KeyCursor headerNames = headers.GetKeyCursor();
 						while (headerNames.nM()) {
 							position++;
 							string headerName = (string)headerNames.nd();
 							SetIndexedValue("odata:header_name", headerName, position);
-							SetIndexedValue("odata:header_value", (string)headers.p(headerName), position);
+							SetIndexedValue("odata:header_value", (string)headers.Get(headerName), position);
 						}
 					}
 
 					if (cookies != null) {
 						TextBuilder cookieText = new TextBuilder();
-						KeyCursor cookieNames = cookies.N();
+						KeyCursor cookieNames = cookies.GetKeyCursor();
 						while (cookieNames.nM()) {
 							string cookieName = (string)cookieNames.nd();
 							// Cookies are joined as "a=1; b=2", with no separator before the
 							// first.
-							cookieText.Append(cookieText.Length() > 0 ? "; " : "").Append(cookieName).Append("=").Append(cookies.p(cookieName));
+							cookieText.Append(cookieText.Length() > 0 ? "; " : "").Append(cookieName).Append("=").Append(cookies.Get(cookieName));
 						}
 						position++;
 						SetIndexedValue("odata:header_name", "cookies", position);
@@ -346,7 +346,7 @@ namespace ceo190K {
 			if (dfx.Equals("XML")) {
 				XmlItemReader reader = new XmlItemReader(dfv);
 				OrderedNameMap paths = new OrderedNameMap();
-				paths.j("/feed/title", "name");
+				paths.Put("/feed/title", "name");
 				reader.P(paths, "/feed", false);
 				reader.m(url);
 				SimpleList<OperationItem> rows = reader.Y();
@@ -492,7 +492,7 @@ namespace ceo190K {
 						for (int index = 0; index < xmlParser.S(); index++) {
 							string name = xmlParser.K(index);
 							string value = xmlParser.m(index);
-							entity.p.j(name, value);
+							entity.p.Put(name, value);
 						}
 						string href = xmlParser.B("href");
 						// Relative hrefs are prefixed with J; any value starting with "http" is

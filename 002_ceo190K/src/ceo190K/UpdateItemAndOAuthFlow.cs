@@ -92,14 +92,14 @@ namespace ceo190K {
                         // The item element name is chosen per folder, and the new Id and ChangeKey
                         // are read from that element.
                         string itemPath = AL.mb(itemsPath, N(folderName));
-                        xpaths.j(itemPath + "@Id", "ItemId");
-                        xpaths.j(itemPath + "@ChangeKey", "ChangeKey");
+                        xpaths.Put(itemPath + "@Id", "ItemId");
+                        xpaths.Put(itemPath + "@ChangeKey", "ChangeKey");
                         outputs.P(xpaths, itemPath, false);
                         outputs.m(response);
                         outputs.I();
                     } else {
-                        xpaths.j("/Envelope/Body/UpdateItemResponse/ResponseMessages/UpdateItemResponseMessage/ResponseCode", "ResponseCode");
-                        xpaths.j("/Envelope/Body/UpdateItemResponse/ResponseMessages/UpdateItemResponseMessage/MessageText", "MessageText");
+                        xpaths.Put("/Envelope/Body/UpdateItemResponse/ResponseMessages/UpdateItemResponseMessage/ResponseCode", "ResponseCode");
+                        xpaths.Put("/Envelope/Body/UpdateItemResponse/ResponseMessages/UpdateItemResponseMessage/MessageText", "MessageText");
                         // Clearing the output name lets the error row be read back as row 0 below.
                         outputs.o("");
                         outputs.P(xpaths, "/Envelope/Body/UpdateItemResponse/ResponseMessages/UpdateItemResponseMessage", false);
@@ -115,8 +115,8 @@ namespace ceo190K {
                     // received and it contains "<s:Fault>". Every failure then leaves wrapped in
                     // WrappedOperationException.
                     if (!AL.fM(response) && response.IndexOf("<s:Fault>") > -1) {
-                        xpaths.j("/Envelope/Body/Fault/faultcode", "ResponseCode");
-                        xpaths.j("/Envelope/Body/Fault/faultstring", "MessageText");
+                        xpaths.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
+                        xpaths.Put("/Envelope/Body/Fault/faultstring", "MessageText");
                         outputs.o("");
                         outputs.P(xpaths, "/Envelope/Body/Fault", false);
                         outputs.m(response);

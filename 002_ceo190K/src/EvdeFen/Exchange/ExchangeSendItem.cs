@@ -84,9 +84,9 @@ namespace ceo190K {
           throw OperationErrors.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", tempDirty);
         }
 
-        responseSchema.j(itemBase + "@ResponseClass", "ResponseClass");
-        responseSchema.j(itemBase + "/ResponseCode", "ResponseCode");
-        responseSchema.j(itemBase + "/MessageText", "MessageText");
+        responseSchema.Put(itemBase + "@ResponseClass", "ResponseClass");
+        responseSchema.Put(itemBase + "/ResponseCode", "ResponseCode");
+        responseSchema.Put(itemBase + "/MessageText", "MessageText");
 
         log.P(responseSchema, itemBase, false);
 
@@ -99,8 +99,8 @@ namespace ceo190K {
         // Only a reply holding a SOAP fault is rewritten; any other failure, including a
         // fault-free error reply, keeps its exception.
         if (!AL.fM(xml) && xml.IndexOf("<s:Fault>") > -1) {
-          responseSchema.j("/Envelope/Body/Fault/faultcode", "ResponseCode");
-          responseSchema.j("/Envelope/Body/Fault/faultstring", "MessageText");
+          responseSchema.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
+          responseSchema.Put("/Envelope/Body/Fault/faultstring", "MessageText");
 
           // The timer is restarted with an empty name before the fault is parsed.
           log.o("");

@@ -56,8 +56,8 @@ namespace ceo190K {
         // Any reply that does not contain NoError anywhere is treated as a failure, and the first
         // response message's code and text are thrown.
         if (xml.IndexOf("NoError") < 0) {
-          responseSchema.j("/Envelope/Body/UpdateFolderResponse/ResponseMessages/UpdateFolderResponseMessage/ResponseCode", "ResponseCode");
-          responseSchema.j("/Envelope/Body/UpdateFolderResponse/ResponseMessages/UpdateFolderResponseMessage/MessageText", "MessageText");
+          responseSchema.Put("/Envelope/Body/UpdateFolderResponse/ResponseMessages/UpdateFolderResponseMessage/ResponseCode", "ResponseCode");
+          responseSchema.Put("/Envelope/Body/UpdateFolderResponse/ResponseMessages/UpdateFolderResponseMessage/MessageText", "MessageText");
 
           // The timer is restarted with an empty name before the error message is parsed.
           log.o("");
@@ -73,8 +73,8 @@ namespace ceo190K {
         foreach (string folderType in FindFolderOperation.b) {
           string folders = string.Format(GRID_BASE, folderType);
           responseSchema = new OrderedNameMap();
-          responseSchema.j(folders + "@Id", "FolderId");
-          responseSchema.j(folders + "@ChangeKey", "ChangeKey");
+          responseSchema.Put(folders + "@Id", "FolderId");
+          responseSchema.Put(folders + "@ChangeKey", "ChangeKey");
           log.P(responseSchema, folders, false);
           log.m(xml);
 
@@ -85,8 +85,8 @@ namespace ceo190K {
         // Only a SOAP fault reply is rewritten here; the ExchangeException thrown above is wrapped
         // unchanged.
         if (!AL.fM(xml) && xml.IndexOf("<s:Fault>") > -1) {
-          responseSchema.j("/Envelope/Body/Fault/faultcode", "ResponseCode");
-          responseSchema.j("/Envelope/Body/Fault/faultstring", "MessageText");
+          responseSchema.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
+          responseSchema.Put("/Envelope/Body/Fault/faultstring", "MessageText");
 
           log.o("");
           log.P(responseSchema, "/Envelope/Body/Fault", false);

@@ -466,7 +466,7 @@ namespace System.Data.CData.Exchange {
 		}
 	
 		public void SetConnectionProperty(string name, object value) {
-			avo.j(AL.Md(name), value);
+			avo.Put(AL.Md(name), value);
 			// Only names starting with "_modify_" reach an existing data connection immediately.
 			// Other names are only stored and apply when properties are next pushed.
 			if (w != null && name.StartsWith("_modify_")) {
@@ -547,265 +547,265 @@ namespace System.Data.CData.Exchange {
 			// whatever the string says.
 			if (!avo.ContainsKey(AL.Md("AlwaysRequestTableDependencies")))
 			{
-				avo.j(AL.Md("AlwaysRequestTableDependencies"), connectionStringBuilder.AlwaysRequestTableDependencies.ToString());
+				avo.Put(AL.Md("AlwaysRequestTableDependencies"), connectionStringBuilder.AlwaysRequestTableDependencies.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("AuthScheme")))
 			{
-				avo.j(AL.Md("AuthScheme"), connectionStringBuilder.AuthScheme.ToString());
+				avo.Put(AL.Md("AuthScheme"), connectionStringBuilder.AuthScheme.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("AutoCache")))
 			{
-				avo.j(AL.Md("AutoCache"), connectionStringBuilder.AutoCache.ToString());
+				avo.Put(AL.Md("AutoCache"), connectionStringBuilder.AutoCache.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("BodyType")))
 			{
-				avo.j(AL.Md("BodyType"), connectionStringBuilder.BodyType.ToString());
+				avo.Put(AL.Md("BodyType"), connectionStringBuilder.BodyType.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("CacheConnection")))
 			{
-				avo.j(AL.Md("CacheConnection"), connectionStringBuilder.CacheConnection.ToString());
+				avo.Put(AL.Md("CacheConnection"), connectionStringBuilder.CacheConnection.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("CacheLocation")))
 			{
-				avo.j(AL.Md("CacheLocation"), connectionStringBuilder.CacheLocation.ToString());
+				avo.Put(AL.Md("CacheLocation"), connectionStringBuilder.CacheLocation.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("CacheMetadata")))
 			{
-				avo.j(AL.Md("CacheMetadata"), connectionStringBuilder.CacheMetadata.ToString());
+				avo.Put(AL.Md("CacheMetadata"), connectionStringBuilder.CacheMetadata.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("CacheProvider")))
 			{
-				avo.j(AL.Md("CacheProvider"), connectionStringBuilder.CacheProvider.ToString());
+				avo.Put(AL.Md("CacheProvider"), connectionStringBuilder.CacheProvider.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("CacheTolerance")))
 			{
-				avo.j(AL.Md("CacheTolerance"), connectionStringBuilder.CacheTolerance.ToString());
+				avo.Put(AL.Md("CacheTolerance"), connectionStringBuilder.CacheTolerance.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("ConnectionLifeTime")))
 			{
-				avo.j(AL.Md("ConnectionLifeTime"), connectionStringBuilder.ConnectionLifeTime.ToString());
+				avo.Put(AL.Md("ConnectionLifeTime"), connectionStringBuilder.ConnectionLifeTime.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("DisableServerSideFiltering")))
 			{
-				avo.j(AL.Md("DisableServerSideFiltering"), connectionStringBuilder.DisableServerSideFiltering.ToString());
+				avo.Put(AL.Md("DisableServerSideFiltering"), connectionStringBuilder.DisableServerSideFiltering.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("FirewallPassword")))
 			{
-				avo.j(AL.Md("FirewallPassword"), connectionStringBuilder.FirewallPassword.ToString());
+				avo.Put(AL.Md("FirewallPassword"), connectionStringBuilder.FirewallPassword.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("FirewallPort")))
 			{
-				avo.j(AL.Md("FirewallPort"), connectionStringBuilder.FirewallPort.ToString());
+				avo.Put(AL.Md("FirewallPort"), connectionStringBuilder.FirewallPort.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("FirewallServer")))
 			{
-				avo.j(AL.Md("FirewallServer"), connectionStringBuilder.FirewallServer.ToString());
+				avo.Put(AL.Md("FirewallServer"), connectionStringBuilder.FirewallServer.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("FirewallType")))
 			{
-				avo.j(AL.Md("FirewallType"), connectionStringBuilder.FirewallType.ToString());
+				avo.Put(AL.Md("FirewallType"), connectionStringBuilder.FirewallType.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("FirewallUser")))
 			{
-				avo.j(AL.Md("FirewallUser"), connectionStringBuilder.FirewallUser.ToString());
+				avo.Put(AL.Md("FirewallUser"), connectionStringBuilder.FirewallUser.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("GroupId")))
 			{
-				avo.j(AL.Md("GroupId"), connectionStringBuilder.GroupId.ToString());
+				avo.Put(AL.Md("GroupId"), connectionStringBuilder.GroupId.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("ImpersonationType")))
 			{
-				avo.j(AL.Md("ImpersonationType"), connectionStringBuilder.ImpersonationType.ToString());
+				avo.Put(AL.Md("ImpersonationType"), connectionStringBuilder.ImpersonationType.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("ImpersonationUser")))
 			{
-				avo.j(AL.Md("ImpersonationUser"), connectionStringBuilder.ImpersonationUser.ToString());
+				avo.Put(AL.Md("ImpersonationUser"), connectionStringBuilder.ImpersonationUser.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("IncludeContent")))
 			{
-				avo.j(AL.Md("IncludeContent"), connectionStringBuilder.IncludeContent.ToString());
+				avo.Put(AL.Md("IncludeContent"), connectionStringBuilder.IncludeContent.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("InitiateOAuth")))
 			{
-				avo.j(AL.Md("InitiateOAuth"), connectionStringBuilder.InitiateOAuth.ToString());
+				avo.Put(AL.Md("InitiateOAuth"), connectionStringBuilder.InitiateOAuth.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("Location")))
 			{
-				avo.j(AL.Md("Location"), connectionStringBuilder.Location.ToString());
+				avo.Put(AL.Md("Location"), connectionStringBuilder.Location.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("Logfile")))
 			{
-				avo.j(AL.Md("Logfile"), connectionStringBuilder.Logfile.ToString());
+				avo.Put(AL.Md("Logfile"), connectionStringBuilder.Logfile.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("MaxLogFileCount")))
 			{
-				avo.j(AL.Md("MaxLogFileCount"), connectionStringBuilder.MaxLogFileCount.ToString());
+				avo.Put(AL.Md("MaxLogFileCount"), connectionStringBuilder.MaxLogFileCount.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("MaxLogFileSize")))
 			{
-				avo.j(AL.Md("MaxLogFileSize"), connectionStringBuilder.MaxLogFileSize.ToString());
+				avo.Put(AL.Md("MaxLogFileSize"), connectionStringBuilder.MaxLogFileSize.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("MaxRows")))
 			{
-				avo.j(AL.Md("MaxRows"), connectionStringBuilder.MaxRows.ToString());
+				avo.Put(AL.Md("MaxRows"), connectionStringBuilder.MaxRows.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("OAuthAccessToken")))
 			{
-				avo.j(AL.Md("OAuthAccessToken"), connectionStringBuilder.OAuthAccessToken.ToString());
+				avo.Put(AL.Md("OAuthAccessToken"), connectionStringBuilder.OAuthAccessToken.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("OAuthClientId")))
 			{
-				avo.j(AL.Md("OAuthClientId"), connectionStringBuilder.OAuthClientId.ToString());
+				avo.Put(AL.Md("OAuthClientId"), connectionStringBuilder.OAuthClientId.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("OAuthClientSecret")))
 			{
-				avo.j(AL.Md("OAuthClientSecret"), connectionStringBuilder.OAuthClientSecret.ToString());
+				avo.Put(AL.Md("OAuthClientSecret"), connectionStringBuilder.OAuthClientSecret.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("OAuthGrantType")))
 			{
-				avo.j(AL.Md("OAuthGrantType"), connectionStringBuilder.OAuthGrantType.ToString());
+				avo.Put(AL.Md("OAuthGrantType"), connectionStringBuilder.OAuthGrantType.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("OAuthSettingsLocation")))
 			{
-				avo.j(AL.Md("OAuthSettingsLocation"), connectionStringBuilder.OAuthSettingsLocation.ToString());
+				avo.Put(AL.Md("OAuthSettingsLocation"), connectionStringBuilder.OAuthSettingsLocation.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("OAuthVerifier")))
 			{
-				avo.j(AL.Md("OAuthVerifier"), connectionStringBuilder.OAuthVerifier.ToString());
+				avo.Put(AL.Md("OAuthVerifier"), connectionStringBuilder.OAuthVerifier.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("Offline")))
 			{
-				avo.j(AL.Md("Offline"), connectionStringBuilder.Offline.ToString());
+				avo.Put(AL.Md("Offline"), connectionStringBuilder.Offline.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("Other")))
 			{
-				avo.j(AL.Md("Other"), connectionStringBuilder.Other.ToString());
+				avo.Put(AL.Md("Other"), connectionStringBuilder.Other.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("PageSize")))
 			{
-				avo.j(AL.Md("PageSize"), connectionStringBuilder.PageSize.ToString());
+				avo.Put(AL.Md("PageSize"), connectionStringBuilder.PageSize.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("Password")))
 			{
-				avo.j(AL.Md("Password"), connectionStringBuilder.Password.ToString());
+				avo.Put(AL.Md("Password"), connectionStringBuilder.Password.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("Platform")))
 			{
-				avo.j(AL.Md("Platform"), connectionStringBuilder.Platform.ToString());
+				avo.Put(AL.Md("Platform"), connectionStringBuilder.Platform.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("PoolIdleTimeout")))
 			{
-				avo.j(AL.Md("PoolIdleTimeout"), connectionStringBuilder.PoolIdleTimeout.ToString());
+				avo.Put(AL.Md("PoolIdleTimeout"), connectionStringBuilder.PoolIdleTimeout.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("PoolMaxSize")))
 			{
-				avo.j(AL.Md("PoolMaxSize"), connectionStringBuilder.PoolMaxSize.ToString());
+				avo.Put(AL.Md("PoolMaxSize"), connectionStringBuilder.PoolMaxSize.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("PoolMinSize")))
 			{
-				avo.j(AL.Md("PoolMinSize"), connectionStringBuilder.PoolMinSize.ToString());
+				avo.Put(AL.Md("PoolMinSize"), connectionStringBuilder.PoolMinSize.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("PoolWaitTime")))
 			{
-				avo.j(AL.Md("PoolWaitTime"), connectionStringBuilder.PoolWaitTime.ToString());
+				avo.Put(AL.Md("PoolWaitTime"), connectionStringBuilder.PoolWaitTime.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("ProxyAuthScheme")))
 			{
-				avo.j(AL.Md("ProxyAuthScheme"), connectionStringBuilder.ProxyAuthScheme.ToString());
+				avo.Put(AL.Md("ProxyAuthScheme"), connectionStringBuilder.ProxyAuthScheme.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("ProxyAutoDetect")))
 			{
-				avo.j(AL.Md("ProxyAutoDetect"), connectionStringBuilder.ProxyAutoDetect.ToString());
+				avo.Put(AL.Md("ProxyAutoDetect"), connectionStringBuilder.ProxyAutoDetect.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("ProxyExceptions")))
 			{
-				avo.j(AL.Md("ProxyExceptions"), connectionStringBuilder.ProxyExceptions.ToString());
+				avo.Put(AL.Md("ProxyExceptions"), connectionStringBuilder.ProxyExceptions.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("ProxyPassword")))
 			{
-				avo.j(AL.Md("ProxyPassword"), connectionStringBuilder.ProxyPassword.ToString());
+				avo.Put(AL.Md("ProxyPassword"), connectionStringBuilder.ProxyPassword.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("ProxyPort")))
 			{
-				avo.j(AL.Md("ProxyPort"), connectionStringBuilder.ProxyPort.ToString());
+				avo.Put(AL.Md("ProxyPort"), connectionStringBuilder.ProxyPort.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("ProxyServer")))
 			{
-				avo.j(AL.Md("ProxyServer"), connectionStringBuilder.ProxyServer.ToString());
+				avo.Put(AL.Md("ProxyServer"), connectionStringBuilder.ProxyServer.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("ProxySSLType")))
 			{
-				avo.j(AL.Md("ProxySSLType"), connectionStringBuilder.ProxySSLType.ToString());
+				avo.Put(AL.Md("ProxySSLType"), connectionStringBuilder.ProxySSLType.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("ProxyUser")))
 			{
-				avo.j(AL.Md("ProxyUser"), connectionStringBuilder.ProxyUser.ToString());
+				avo.Put(AL.Md("ProxyUser"), connectionStringBuilder.ProxyUser.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("PseudoColumns")))
 			{
-				avo.j(AL.Md("PseudoColumns"), connectionStringBuilder.PseudoColumns.ToString());
+				avo.Put(AL.Md("PseudoColumns"), connectionStringBuilder.PseudoColumns.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("Readonly")))
 			{
-				avo.j(AL.Md("Readonly"), connectionStringBuilder.Readonly.ToString());
+				avo.Put(AL.Md("Readonly"), connectionStringBuilder.Readonly.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("RTK")))
 			{
-				avo.j(AL.Md("RTK"), connectionStringBuilder.RTK.ToString());
+				avo.Put(AL.Md("RTK"), connectionStringBuilder.RTK.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("Schema")))
 			{
-				avo.j(AL.Md("Schema"), connectionStringBuilder.Schema.ToString());
+				avo.Put(AL.Md("Schema"), connectionStringBuilder.Schema.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("Server")))
 			{
-				avo.j(AL.Md("Server"), connectionStringBuilder.Server.ToString());
+				avo.Put(AL.Md("Server"), connectionStringBuilder.Server.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("SSLServerCert")))
 			{
-				avo.j(AL.Md("SSLServerCert"), connectionStringBuilder.SSLServerCert.ToString());
+				avo.Put(AL.Md("SSLServerCert"), connectionStringBuilder.SSLServerCert.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("SupportEnhancedSQL")))
 			{
-				avo.j(AL.Md("SupportEnhancedSQL"), connectionStringBuilder.SupportEnhancedSQL.ToString());
+				avo.Put(AL.Md("SupportEnhancedSQL"), connectionStringBuilder.SupportEnhancedSQL.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("Tables")))
 			{
-				avo.j(AL.Md("Tables"), connectionStringBuilder.Tables.ToString());
+				avo.Put(AL.Md("Tables"), connectionStringBuilder.Tables.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("Tenant")))
 			{
-				avo.j(AL.Md("Tenant"), connectionStringBuilder.Tenant.ToString());
+				avo.Put(AL.Md("Tenant"), connectionStringBuilder.Tenant.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("Timeout")))
 			{
-				avo.j(AL.Md("Timeout"), connectionStringBuilder.Timeout.ToString());
+				avo.Put(AL.Md("Timeout"), connectionStringBuilder.Timeout.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("UseConnectionPooling")))
 			{
-				avo.j(AL.Md("UseConnectionPooling"), connectionStringBuilder.UseConnectionPooling.ToString());
+				avo.Put(AL.Md("UseConnectionPooling"), connectionStringBuilder.UseConnectionPooling.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("User")))
 			{
-				avo.j(AL.Md("User"), connectionStringBuilder.User.ToString());
+				avo.Put(AL.Md("User"), connectionStringBuilder.User.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("UserId")))
 			{
-				avo.j(AL.Md("UserId"), connectionStringBuilder.UserId.ToString());
+				avo.Put(AL.Md("UserId"), connectionStringBuilder.UserId.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("Verbosity")))
 			{
-				avo.j(AL.Md("Verbosity"), connectionStringBuilder.Verbosity.ToString());
+				avo.Put(AL.Md("Verbosity"), connectionStringBuilder.Verbosity.ToString());
 			}
 			if (!avo.ContainsKey(AL.Md("Views")))
 			{
-				avo.j(AL.Md("Views"), connectionStringBuilder.Views.ToString());
+				avo.Put(AL.Md("Views"), connectionStringBuilder.Views.ToString());
 			}
 			// Undocumented properties overwrite unconditionally, unlike the named properties
 			// above.
 			foreach (KeyValuePair<string, string> undocumentedProperty in connectionStringBuilder.UndocumentedProperties)
 			{
-				avo.j(AL.Md(undocumentedProperty.Key), undocumentedProperty.Value);
+				avo.Put(AL.Md(undocumentedProperty.Key), undocumentedProperty.Value);
 			}
 		}
 	}

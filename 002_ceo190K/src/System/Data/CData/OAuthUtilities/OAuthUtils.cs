@@ -795,10 +795,10 @@ namespace System.Data.CData.OAuthUtilities {
 				HttpConfigObj.xi(FormContentType);
 			}
 			if (Headers != null) {
-				KeyCursor HeaderKeys = Headers.N();
+				KeyCursor HeaderKeys = Headers.GetKeyCursor();
 				while (HeaderKeys.nM()) {
 					string Key = HeaderKeys.nd().ToString();
-					HttpConfigObj.A(Key, Headers.p(Key).ToString());
+					HttpConfigObj.A(Key, Headers.Get(Key).ToString());
 				}
 			}
 
@@ -905,7 +905,7 @@ namespace System.Data.CData.OAuthUtilities {
 						// one as-is, without encoding, and that key is then not appended a second
 						// time.
 						if (ExtraParams.ContainsKey(LHKey)) {
-							v = (String)ExtraParams.p(LHKey);
+							v = (String)ExtraParams.Get(LHKey);
 							alSkipList.Add(LHKey);
 						}
 						else {
@@ -916,13 +916,13 @@ namespace System.Data.CData.OAuthUtilities {
 					}
 				}
 
-				KeyCursor dec = ExtraParams.N();
+				KeyCursor dec = ExtraParams.GetKeyCursor();
 				while( dec.nM() ) {
 					string key = (string)dec.nd();
 					if(!alSkipList.Contains(key)) {
 						sb.Append(key);
 						sb.Append('=');
-						sb.Append(ExtraParams.p(key));
+						sb.Append(ExtraParams.Get(key));
 						sb.Append('&');
 					}
 				}
@@ -1020,12 +1020,12 @@ namespace System.Data.CData.OAuthUtilities {
 			authURL.Append(authorizationURL.IndexOf('?') < 0?'?':'&');
 
 			//oAuth 1.0 and 2.0
-			if (extraParams.o() > 0)
+			if (extraParams.Size() > 0)
 			{
-				KeyCursor AKeys = extraParams.N();
+				KeyCursor AKeys = extraParams.GetKeyCursor();
 				while(AKeys.nM()) {
 					object Key = AKeys.nd();
-					string Value = (string)extraParams.p(Key);
+					string Value = (string)extraParams.Get(Key);
 					// "fromresponse" is a placeholder replaced by the token obtained earlier.
 					if((Key.Equals("token") || Key.Equals("oauth_token")) && Value.Equals("fromresponse")) {
 						Value = Token;
@@ -1109,10 +1109,10 @@ namespace System.Data.CData.OAuthUtilities {
 				}
 			}
 
-			KeyCursor Iter = extraParams.N();
+			KeyCursor Iter = extraParams.GetKeyCursor();
 			while(Iter.nM()) {
 				String Key = (String)Iter.nd();
-				sb.Append("&" + Key + "=" + AL.ff((string)extraParams.p(Key)));
+				sb.Append("&" + Key + "=" + AL.ff((string)extraParams.Get(Key)));
 			}
 			HttpPostData.r(sb.ToString());
 			HttpConfigObj.xi("application/x-www-form-urlencoded");
