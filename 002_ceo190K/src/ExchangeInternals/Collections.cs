@@ -5,27 +5,21 @@ using System.Collections.Specialized;
 
 namespace ceo190K {
 	/// <summary>
-	/// The part's list: a List with the short members its callers use (FP reads an entry, f counts).
+	/// The part's list: a List with the short members its callers use (Get reads an entry, Size counts).
 	/// </summary>
 	internal class SimpleList<T> : List<T> {
 		public SimpleList() { }
 		public SimpleList(IEnumerable<T> items) : base(items) { }
-		public T FP(int index) { return this[index]; }
-		/// <summary>Inserts an entry at a place.</summary>
-		public void A(int index, T item) { Insert(index, item); }
-		public int f() { return Count; }
-		/// <summary>The entries as an array.</summary>
-		public T[] Q() { return ToArray(); }
-		/// <summary>Adds the entries of another list.</summary>
-		public void N(IEnumerable<T> items) { AddRange(items); }
+		public T Get(int index) { return this[index]; }
+		public int Size() { return Count; }
 		/// <summary>The engine's list (as the data connection lists its property names) as the part's.</summary>
 		public static implicit operator SimpleList<T>(ODataProvider.ValueList<T> items) {
 			return items == null ? null : new SimpleList<T>(items);
 		}
 		/// <summary>The entries as an array of the given element type.</summary>
-		public T[] m(Type elementType) { return ToArray(); }
+		public T[] ToArray(Type elementType) { return ToArray(); }
 		/// <summary>A cursor over a copy of the entries (MoveNext, get_Current).</summary>
-		public Cursor C() { return new Cursor(ToArray()); }
+		public Cursor GetCursor() { return new Cursor(ToArray()); }
 
 		internal sealed class Cursor : ICursor<T>, IDisposable {
 			private readonly T[] items;

@@ -36,10 +36,10 @@ namespace ceo190K {
 		bool Fy(object value);
 	}
 
-	/// <summary>A list of values: FR adds, FP reads one, bc counts.</summary>
+	/// <summary>A list of values: FR adds, Get reads one, bc counts.</summary>
 	internal interface INm : Idr {
 		void FR(Idr item);
-		Idr FP(int index);
+		Idr Get(int index);
 		int bc();
 	}
 
@@ -144,7 +144,7 @@ namespace ceo190K {
 				return false;
 			}
 			for (int i = 0; i < a.bc(); i++) {
-				if (a.FP(i).Fi(b.FP(i)) != 0) {
+				if (a.Get(i).Fi(b.Get(i)) != 0) {
 					return false;
 				}
 			}

@@ -19,8 +19,8 @@ namespace ceo190K {
 			if (AL.fM(inserts) || inserts.Equals("|")) {
 				throw new OperationException("ExchangeError", "You must specify column(s) to insert");
 			}
-			string[] names = U.V().m(typeof(string));
-			string[] values = U.H().m(typeof(string));
+			string[] names = U.V().ToArray(typeof(string));
+			string[] values = U.H().ToArray(typeof(string));
 			foreach (ColumnInfo column in djh.A()) {
 				int index = m(names, column.GetColumnName());
 				if (index > -1) {

@@ -32,8 +32,8 @@ internal class ExchangeUpdateProcedure:ExchangeProcedureBase, IOperation,IItemSi
       throw new OperationException("ExchangeError","You must specify column(s) to update");
     }
     
-    string[] names=U.V().m(typeof(string));
-		string[] values=U.H().m(typeof(string));
+    string[] names=U.V().ToArray(typeof(string));
+		string[] values=U.H().ToArray(typeof(string));
     
     foreach(ColumnInfo column in djh.A()){//enumerate all column definitions
       string columnName=column.GetColumnName();//the column name

@@ -81,7 +81,7 @@ namespace ceo190K
                     SimpleList<OperationItem> errorNodes = writer.Y() as SimpleList<OperationItem>;
                     string errorString = "ExchangeError [<code>]";
                     string faultString = "";
-                    OperationItem errorNode = errorNodes.FP(0);
+                    OperationItem errorNode = errorNodes.Get(0);
 
                     // check for Envelope/Body/Fault errors...
                     if (!AL.fM(errorNode.nX("FaultCode")))
@@ -124,7 +124,7 @@ namespace ceo190K
                     writer.P(fieldXPathsByXPath, "/Envelope/Body/Fault", false);
                     writer.m(responseString);
                     SimpleList<OperationItem> responseCodeErrorCnodes = writer.Y() as SimpleList<OperationItem>;
-                    e = new OperationException("ExchangeError [" + responseCodeErrorCnodes.FP(0).nX("ResponseCode") + "]", responseCodeErrorCnodes.FP(0).nX("MessageText"));
+                    e = new OperationException("ExchangeError [" + responseCodeErrorCnodes.Get(0).nX("ResponseCode") + "]", responseCodeErrorCnodes.Get(0).nX("MessageText"));
                 }
                 throw new WrappedOperationException(e);
             }

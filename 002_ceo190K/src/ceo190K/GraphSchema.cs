@@ -334,7 +334,7 @@ namespace ceo190K {
     private string tableKind = "";
     private bool useHref = false;
     public string[] j() {
-      return referencedColumns.Q();
+      return referencedColumns.ToArray();
     }
 
     private SimpleList<string> referencedColumns = new SimpleList<string>();
@@ -388,10 +388,10 @@ namespace ceo190K {
       }
 
       SimpleList<DependencyFilterDataAccess.TableDependency> theTable = ay(tableName);
-      if (theTable != null && theTable.f() > 0) {
+      if (theTable != null && theTable.Size() > 0) {
         bool theResult = false;
 
-        using (ICursor<DependencyFilterDataAccess.TableDependency> current = theTable.C()) {
+        using (ICursor<DependencyFilterDataAccess.TableDependency> current = theTable.GetCursor()) {
           while (current.MoveNext()) {
             if (IsFilteredFor(alias, current.Current.K)) {
               theResult = true;
@@ -402,7 +402,7 @@ namespace ceo190K {
 
 
         if (theResult == false) {
-          DependencyFilterDataAccess.TableDependency qm = theTable.FP(0);
+          DependencyFilterDataAccess.TableDependency qm = theTable.Get(0);
 
           TextBuilder sb = new TextBuilder();
           if (AL.fM(qm.x)) {
@@ -669,8 +669,8 @@ namespace ceo190K {
 
         this.SplitByColumnValues(query);
 
-        if (splitQueries.f() > 0) {
-          theResult = splitQueries.m(typeof(EvdeFen.Sql.SQLQuery));
+        if (splitQueries.Size() > 0) {
+          theResult = splitQueries.ToArray(typeof(EvdeFen.Sql.SQLQuery));
           splitQueries.Clear();
         }
 
@@ -705,8 +705,8 @@ namespace ceo190K {
               QueryHelpers.D(criteria, columnValues, theCol);
             }
 
-            if (columnValues.f() > 0) {
-              using (ICursor<string> current = columnValues.C()) {
+            if (columnValues.Size() > 0) {
+              using (ICursor<string> current = columnValues.GetCursor()) {
                 while (current.MoveNext()) {
                   string theValue = current.Current;
 

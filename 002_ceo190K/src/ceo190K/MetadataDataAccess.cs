@@ -546,12 +546,12 @@ namespace ceo190K {
 																			properties.Y(index).yh("Value", this.dataConnection.GetConnectionProperty(name));
 																		}
 																	}
-																	for (int index = 0; index < propertyNames.f(); index++)
+																	for (int index = 0; index < propertyNames.Size(); index++)
 																	{
 																		// Names are lower-cased before the prefix test. A
 																		// property named _PERSIST_Token therefore matches
 																		// and is listed as _persist_token.
-																		string name = propertyNames.FP(index).ToLower();
+																		string name = propertyNames.Get(index).ToLower();
 																		condition = name.StartsWith("_persist_");
 																		if (condition)
 																		{
@@ -580,7 +580,7 @@ namespace ceo190K {
 																			sessionProperty.Add("True");
 																			sessionProperty.Add("True");
 																			sessionProperty.Add(name);
-																			properties.B(sessionProperty.Q(), ConnectionPropertyRows.U);
+																			properties.B(sessionProperty.ToArray(), ConnectionPropertyRows.U);
 																		}
 																	}
 																	properties.G();
@@ -1265,7 +1265,7 @@ namespace ceo190K {
 				{
 					// Primary-key rows come first and foreign-key rows are appended after them.
 					SimpleList<OperationItem> rows = this.GetPrimaryKeyRows(catalog, schema, table);
-					rows.N(this.GetForeignKeyRows(catalog, schema, table, column, 5, includePseudoColumns, extraColumns));
+					rows.AddRange(this.GetForeignKeyRows(catalog, schema, table, column, 5, includePseudoColumns, extraColumns));
 					return rows;
 				}
 			}
@@ -1500,7 +1500,7 @@ namespace ceo190K {
 					}
 				}
 			}
-			return new TableColumns(catalogsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(catalogsColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetSchemasMetadata()
@@ -1516,7 +1516,7 @@ namespace ceo190K {
 					schemasColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_schemas", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			return new TableColumns(schemasColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(schemasColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetTablesViewsMetadata()
@@ -1552,11 +1552,11 @@ namespace ceo190K {
 					tablesViewsColumnIndex = new OrderedNameMap();
 					for (int i = 0; i < ordinal; i++)
 					{
-						tablesViewsColumnIndex.Put(tablesViewsColumns.FP(i).GetColumnName().ToLower(), i);
+						tablesViewsColumnIndex.Put(tablesViewsColumns.Get(i).GetColumnName().ToLower(), i);
 					}
 				}
 			}
-			return new TableColumns(tablesViewsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(tablesViewsColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetTablesMetadata()
@@ -1586,7 +1586,7 @@ namespace ceo190K {
 					}
 				}
 			}
-			return new TableColumns(tablesColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(tablesColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetViewsMetadata()
@@ -1615,7 +1615,7 @@ namespace ceo190K {
 					}
 				}
 			}
-			return new TableColumns(viewsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(viewsColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetInformationMetadata()
@@ -1639,7 +1639,7 @@ namespace ceo190K {
 					informationColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_information", "DataSyncCategory", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			return new TableColumns(informationColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(informationColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetTableColumnsMetadata()
@@ -1654,7 +1654,7 @@ namespace ceo190K {
 					AddColumnsMetadata(tableColumnsColumns, "EvdeFen", "Exchange", "sys_tablecolumns", customTableColumns);
 				}
 			}
-			return new TableColumns(tableColumnsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(tableColumnsColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetViewColumnsMetadata()
@@ -1669,7 +1669,7 @@ namespace ceo190K {
 					AddColumnsMetadata(viewColumnsColumns, "EvdeFen", "Exchange", "sys_viewcolumns", customViewColumns);
 				}
 			}
-			return new TableColumns(viewColumnsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(viewColumnsColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private static void AddColumnsMetadata(SimpleList<EvdeFen.Sql.ColumnInfo> list, string catalog, string schema, string table, SimpleList<ExtraColumn> extraColumns)
@@ -1723,7 +1723,7 @@ namespace ceo190K {
 					identityColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_identity", "Message", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			return new TableColumns(identityColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(identityColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetIndexesMetadata()
@@ -1747,7 +1747,7 @@ namespace ceo190K {
 					indexesColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_indexes", "Ordinal_Position", "12", ordinal++, "short", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			return new TableColumns(indexesColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(indexesColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetProceduresMetadata()
@@ -1766,7 +1766,7 @@ namespace ceo190K {
 					proceduresColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_procedures", "ProcedureType", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			return new TableColumns(proceduresColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(proceduresColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetProcedureParametersMetadata()
@@ -1795,7 +1795,7 @@ namespace ceo190K {
 					procedureParametersColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_procedureparameters", "Ordinal", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			return new TableColumns(procedureParametersColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(procedureParametersColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetKeyColumnsMetadata()
@@ -1821,7 +1821,7 @@ namespace ceo190K {
 					keyColumnsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_keycolumns", "ReferencedColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			return new TableColumns(keyColumnsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(keyColumnsColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetForeignKeysMetadata()
@@ -1847,7 +1847,7 @@ namespace ceo190K {
 					foreignKeysColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_keycolumns", "ReferencedColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			return new TableColumns(foreignKeysColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(foreignKeysColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetConnectionPropsMetadata()
@@ -1871,7 +1871,7 @@ namespace ceo190K {
 					connectionPropsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_connection_props", "IsSensitive", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			return new TableColumns(connectionPropsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(connectionPropsColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetSqlInfoMetadata()
@@ -1887,7 +1887,7 @@ namespace ceo190K {
 					sqlInfoColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_sqlinfo", "VALUE", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			return new TableColumns(sqlInfoColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(sqlInfoColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetQueryStatsMetadata()
@@ -1907,7 +1907,7 @@ namespace ceo190K {
 					queryStatsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_querystats", "AffectedRows", "255", ordinal++, "long", false, false, null, "", "", "", false, null, false));
 				}
 			}
-			return new TableColumns(queryStatsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(queryStatsColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetSyncStatusMetadata()
@@ -1932,7 +1932,7 @@ namespace ceo190K {
 				}
 			}
 
-			return new TableColumns(syncStatusColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(syncStatusColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetOptionsMetadata()
@@ -1948,7 +1948,7 @@ namespace ceo190K {
 					optionsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_options", "Value", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			return new TableColumns(optionsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(optionsColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		/// <summary>

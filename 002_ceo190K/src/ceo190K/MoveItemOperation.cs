@@ -140,7 +140,7 @@ namespace ceo190K
                writer.P(fieldXPathsByXPath, "/Envelope/Body/Fault",false);
                writer.m(responseString);
                SimpleList<OperationItem> responseCodeErrorCnodes = writer.Y() as SimpleList<OperationItem>;
-               e = new OperationException("ExchangeError [" + responseCodeErrorCnodes.FP(0).nX("ResponseCode") + "]", responseCodeErrorCnodes.FP(0).nX("MessageText"));
+               e = new OperationException("ExchangeError [" + responseCodeErrorCnodes.Get(0).nX("ResponseCode") + "]", responseCodeErrorCnodes.Get(0).nX("MessageText"));
             }
             throw new WrappedOperationException(e);
          }

@@ -246,7 +246,7 @@ namespace ceo190K {
                 }
             }
 
-            ICursor<ODataColumn> columnEnumerator = columns.C();
+            ICursor<ODataColumn> columnEnumerator = columns.GetCursor();
             try {
                 while (columnEnumerator.MoveNext()) {
                     WriteColumn(columnEnumerator.Current);
@@ -288,7 +288,7 @@ namespace ceo190K {
                             AddParentKeyColumns(metadata, link.K, target, viewName, columns, link.b);
                         }
 
-                        ICursor<ODataColumn> columnEnumerator = columns.C();
+                        ICursor<ODataColumn> columnEnumerator = columns.GetCursor();
                         try {
                             while (columnEnumerator.MoveNext()) {
                                 WriteColumn(columnEnumerator.Current);
@@ -396,8 +396,8 @@ namespace ceo190K {
         /// index 0, keys end up in reverse order. For keys A then B the list starts B, A.
         /// </summary>
         private void InsertColumn(ODataColumn column, SimpleList<ODataColumn> columns) {
-            if (column.dgi && columns.f() > 0) {
-                columns.A(0, column);
+            if (column.dgi && columns.Size() > 0) {
+                columns.Insert(0, column);
             } else {
                 columns.Add(column);
             }

@@ -217,7 +217,7 @@ namespace ceo190K {
                 // be identified. The check is a substring match, so a key whose name is contained
                 // in another selected name is not added again.
                 if (!AL.fM(select) && select.IndexOf('*') == -1) {
-                    ICursor<ColumnInfo> keys = keyColumns.C();
+                    ICursor<ColumnInfo> keys = keyColumns.GetCursor();
                     try {
                         while (keys.MoveNext()) {
                             ColumnInfo keyColumn = keys.Current;

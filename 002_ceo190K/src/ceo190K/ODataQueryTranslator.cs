@@ -355,7 +355,7 @@ namespace ceo190K
             }
 
             // A wildcard stops the scan and clears the select text that was built so far.
-            if (!this.d.Equals("ExpandAll") && unselected.f() == 0)
+            if (!this.d.Equals("ExpandAll") && unselected.Size() == 0)
             {
                 select.SetLength(0);
                 if (this.d.Equals("UseStar"))
@@ -1061,12 +1061,12 @@ namespace ceo190K
                 {
                     // IN or NOT IN with an empty or missing value list has no OData form, so it is
                     // skipped.
-                    if (rightOperand.l == null || rightOperand.l.f() == 0)
+                    if (rightOperand.l == null || rightOperand.l.Size() == 0)
                     {
                         result = CriteriaOutcome.skipsql;
                     }
                 }
-                else if (rightOperand.l != null && rightOperand.l.f() > 0)
+                else if (rightOperand.l != null && rightOperand.l.Size() > 0)
                 {
                     result = CriteriaOutcome.skipsql;
                 }
@@ -1214,7 +1214,7 @@ namespace ceo190K
                         // IN and NOT IN expand into equalities joined by OR. For example, "Id IN
                         // (1,2)" becomes "(Id eq 1 or Id eq 2)", and NOT IN wraps the same list in
                         // "not(...)".
-                        if (rightOperand.l != null && rightOperand.l.f() > 0)
+                        if (rightOperand.l != null && rightOperand.l.Size() > 0)
                         {
                             TextBuilder alternatives = new TextBuilder();
                             if (leftOperand.D == QueryHelpers.OperandKind.STRING_CONSTANT || leftOperand.D == QueryHelpers.OperandKind.NUMERIC_CONSTANT || leftOperand.D == QueryHelpers.OperandKind.DATE_CONSTANT || leftOperand.D == QueryHelpers.OperandKind.DATETIME_CONSTANT || leftOperand.D == QueryHelpers.OperandKind.TIME_CONSTANT)
@@ -1222,7 +1222,7 @@ namespace ceo190K
                                 leftOperand.C = this.K(leftOperand.C, dataType, (leftOperand.D == QueryHelpers.OperandKind.STRING_CONSTANT) ? enumType : "");
                             }
 
-                            ICursor<string> values = rightOperand.l.C();
+                            ICursor<string> values = rightOperand.l.GetCursor();
                             try
                             {
                                 while (values.MoveNext())

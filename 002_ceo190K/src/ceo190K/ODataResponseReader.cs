@@ -375,10 +375,10 @@ namespace ceo190K {
         /// navigated child entries and not to the parent entries.
         /// </summary>
         private void AddEntryPaths(OrderedNameMap map, SimpleList<string> repeatPaths, SimpleList<string> subPaths, OrderedNameMap collectionMap, string[] collections) {
-            SimpleList<string> paths = subPaths.f() > 0 ? subPaths : repeatPaths;
+            SimpleList<string> paths = subPaths.Size() > 0 ? subPaths : repeatPaths;
             string path;
             string name;
-            ICursor<string> enumerator = paths.C();
+            ICursor<string> enumerator = paths.GetCursor();
             try {
                 while (enumerator.MoveNext()) {
                     path = enumerator.Current;
@@ -406,9 +406,9 @@ namespace ceo190K {
         /// content/properties, so the path differs from JSON.
         /// </summary>
         private void AddXmlCollectionPaths(SimpleList<string> repeatPaths, SimpleList<string> subPaths, OrderedNameMap collectionMap, string[] collections) {
-            SimpleList<string> paths = subPaths.f() > 0 ? subPaths : repeatPaths;
+            SimpleList<string> paths = subPaths.Size() > 0 ? subPaths : repeatPaths;
             string path, name;
-            ICursor<string> enumerator = paths.C();
+            ICursor<string> enumerator = paths.GetCursor();
             try {
                 while (enumerator.MoveNext()) {
                     path = enumerator.Current;

@@ -103,13 +103,13 @@ namespace ceo190K
 			int[] result;
 			// An array at least as long as the list is returned as is, not copied; a shorter or
 			// null one is replaced by a new array.
-			if (values != null && values.Length >= this.f())
+			if (values != null && values.Length >= this.Size())
 			{
 				result = values;
 			}
 			else
 			{
-				int[] array = new int[this.f()];
+				int[] array = new int[this.Size()];
 				for (int i = 0; i < ((values != null) ? values.Length : 0); i++)
 				{
 					array[i] = values[i];
@@ -153,7 +153,7 @@ namespace ceo190K
 			}
 			else
 			{
-				using (ICursor<INE> itE = this.FF().C())
+				using (ICursor<INE> itE = this.FF().GetCursor())
 				{
 					while (itE.MoveNext())
 					{
@@ -178,7 +178,7 @@ namespace ceo190K
 			}
 			else
 			{
-				using (ICursor<object> itE = values.C())
+				using (ICursor<object> itE = values.GetCursor())
 				{
 					while (itE.MoveNext())
 					{
@@ -207,7 +207,7 @@ namespace ceo190K
 			else
 			{
 				int num = 0;
-				using (ICursor<Idr> itE = this.C())
+				using (ICursor<Idr> itE = this.GetCursor())
 				{
 					while (itE.MoveNext())
 					{
@@ -217,7 +217,7 @@ namespace ceo190K
 						if ((object)item == oldItem)
 						{
 							this.Remove(oldItem);
-							this.A(num, newItem);
+							this.Insert(num, newItem);
 							break;
 						}
 						num++;
@@ -228,7 +228,7 @@ namespace ceo190K
 
 		public bool Fb()
 		{
-			using (ICursor<Idr> itE = this.C())
+			using (ICursor<Idr> itE = this.GetCursor())
 			{
 				while (itE.MoveNext())
 				{
@@ -287,7 +287,7 @@ namespace ceo190K
 			// become {4, 1, 1}.
 			this.weights = this.PadWithOnes(this.weights);
 			this.nullWeights = this.PadWithOnes(this.nullWeights);
-			using (ICursor<Idr> itE = this.C())
+			using (ICursor<Idr> itE = this.GetCursor())
 			{
 				while (itE.MoveNext())
 				{
@@ -301,7 +301,7 @@ namespace ceo190K
 		{
 			// The copy keeps the size rule and weight arrays but has no owner.
 			INm inm = INP.Y(this.ignoreSize, this.name, null, this.weights, this.nullWeights);
-			using (ICursor<Idr> itE = this.C())
+			using (ICursor<Idr> itE = this.GetCursor())
 			{
 				while (itE.MoveNext())
 				{
@@ -322,7 +322,7 @@ namespace ceo190K
 		{
 			// Unlike Fn, this copy never ignores size and is built from each element's Fl result.
 			INm inm = INP.Y(false, this.name, null, this.weights, this.nullWeights);
-			using (ICursor<Idr> itE = this.C())
+			using (ICursor<Idr> itE = this.GetCursor())
 			{
 				while (itE.MoveNext())
 				{
@@ -343,7 +343,7 @@ namespace ceo190K
 
 		public bool Fc()
 		{
-			using (ICursor<Idr> itE = this.C())
+			using (ICursor<Idr> itE = this.GetCursor())
 			{
 				while (itE.MoveNext())
 				{
@@ -377,10 +377,10 @@ namespace ceo190K
 			else
 			{
 				// Positions are read from both lists up to the shorter list's length.
-				for (int i = 0; i < this.f() && i < other.bc(); i++)
+				for (int i = 0; i < this.Size() && i < other.bc(); i++)
 				{
-					Idr idr = this.FP(i);
-					Idr y = other.FP(i);
+					Idr idr = this.Get(i);
+					Idr y = other.Get(i);
 					// Element comparison stops at the first differing position. The difference is
 					// scaled by that position's weight, and again by its null weight when either
 					// side reports Fc. Example: difference 3, weight 2, null weight 5 gives 30.
@@ -417,7 +417,7 @@ namespace ceo190K
 		public SimpleList<INE> FF()
 		{
 			SimpleList<INE> inb = new SimpleList<INE>();
-			using (ICursor<Idr> itE = this.C())
+			using (ICursor<Idr> itE = this.GetCursor())
 			{
 				while (itE.MoveNext())
 				{
@@ -459,9 +459,9 @@ namespace ceo190K
 		public EvdeFen.Sql.ColumnInfo td(int ordinal, int index)
 		{
 			EvdeFen.Sql.ColumnInfo result;
-			if (index >= 0 && index < this.f())
+			if (index >= 0 && index < this.Size())
 			{
-				result = ((INE)this.FP(index)).td(ordinal, 0);
+				result = ((INE)this.Get(index)).td(ordinal, 0);
 			}
 			else
 			{
@@ -470,7 +470,7 @@ namespace ceo190K
 				{
 					text = "";
 				}
-				result = new EvdeFen.Sql.MetaInfo(ordinal, "", "", text, text, this.FU(), this.Fg(), 13, 0, this.f(), 0, 0, false, false, false, true, true, false, false, null, null, null);
+				result = new EvdeFen.Sql.MetaInfo(ordinal, "", "", text, text, this.FU(), this.Fg(), 13, 0, this.Size(), 0, 0, false, false, false, true, true, false, false, null, null, null);
 			}
 			return result;
 		}
@@ -483,7 +483,7 @@ namespace ceo190K
 		public Idj[] FJ()
 		{
 			SimpleList<Idj> inb = new SimpleList<Idj>();
-			using (ICursor<INE> itE = this.FF().C())
+			using (ICursor<INE> itE = this.FF().GetCursor())
 			{
 				while (itE.MoveNext())
 				{
@@ -494,7 +494,7 @@ namespace ceo190K
 					}
 				}
 			}
-			return inb.m(typeof(Idj));
+			return inb.ToArray(typeof(Idj));
 		}
 
 		public bool Fw(Idj other)
@@ -632,7 +632,7 @@ namespace ceo190K
 				{
 					result.Clear();
 				}
-				using (ICursor<Idr> itE = this.C())
+				using (ICursor<Idr> itE = this.GetCursor())
 				{
 					while (itE.MoveNext())
 					{

@@ -107,7 +107,7 @@ namespace ceo190K {
                         SimpleList<OperationItem> rows = outputs.Y();
                         // A non-success response is turned into an exception that carries the
                         // server's ResponseCode and MessageText.
-                        throw new OperationException("ExchangeError [" + rows.FP(0).nX("ResponseCode") + "]", rows.FP(0).nX("MessageText"));
+                        throw new OperationException("ExchangeError [" + rows.Get(0).nX("ResponseCode") + "]", rows.Get(0).nX("MessageText"));
                     }
                 } catch (Exception ex) {
                     // A SOAP fault replaces whatever exception was caught with one built from
@@ -121,7 +121,7 @@ namespace ceo190K {
                         outputs.P(xpaths, "/Envelope/Body/Fault", false);
                         outputs.m(response);
                         SimpleList<OperationItem> faultRows = outputs.Y();
-                        ex = new OperationException("ExchangeError [" + faultRows.FP(0).nX("ResponseCode") + "]", faultRows.FP(0).nX("MessageText"));
+                        ex = new OperationException("ExchangeError [" + faultRows.Get(0).nX("ResponseCode") + "]", faultRows.Get(0).nX("MessageText"));
                     }
 
                     throw new WrappedOperationException(ex);
@@ -220,16 +220,16 @@ namespace ceo190K {
                         // Merging: when an earlier field shares more than one segment name with
                         // this path and has the same URI, this value is written into that earlier
                         // change element instead of a new one.
-                        var enumerator = paths.C();
+                        var enumerator = paths.GetCursor();
                         try {
                             while (enumerator.MoveNext()) {
                                 WrittenField existing = enumerator.get_Current();
                                 SimpleList<string> commonSegments = existing.o(path);
-                                if (commonSegments.f() > 1 && AL.tS(existing.C(), fieldUri)) {
+                                if (commonSegments.Size() > 1 && AL.tS(existing.C(), fieldUri)) {
                                     // The FieldURI entry for this position is removed from the
                                     // map, so the merged position emits no FieldURI of its own.
                                     map.Take(changePath + "/t:FieldURI@FieldURI");
-                                    var segmentEnumerator = commonSegments.C();
+                                    var segmentEnumerator = commonSegments.GetCursor();
                                     try {
                                         while (segmentEnumerator.MoveNext()) {
                                             string segment = segmentEnumerator.get_Current();
@@ -282,7 +282,7 @@ namespace ceo190K {
 
             // The output order follows setFields. Entries whose map key was removed or never set
             // are skipped.
-            var fieldEnumerator = setFields.C();
+            var fieldEnumerator = setFields.GetCursor();
             try {
                 while (fieldEnumerator.MoveNext()) {
                     string field = fieldEnumerator.get_Current();
@@ -501,8 +501,8 @@ namespace ceo190K {
                     columnName = ((SqlGeneralColumn)sqlCriteria.GetLeft()).GetColumnName();
                     var listValues = new SimpleList<string>();
                     QueryHelpers.H(sqlCriteria, listValues, columnName, -1);
-                    if (listValues.f() == 1) {
-                        value = listValues.FP(0);
+                    if (listValues.Size() == 1) {
+                        value = listValues.Get(0);
                     }
                 }
 

@@ -335,13 +335,13 @@ namespace ceo190K
 
 			// The count and indexed name and address values let the request template repeat one
 			// attendee block per entry.
-			r.yh("totalattendees", Convert.ToString(_aAttendees.f()));
+			r.yh("totalattendees", Convert.ToString(_aAttendees.Size()));
 
 			// Set the args for each of the attendees which is then looped through in the request template
-			for (int i = 0; i < _aAttendees.f(); i++)
+			for (int i = 0; i < _aAttendees.Size(); i++)
 			{
-				r.yc("name#" + (i + 1), _aAttendees.FP(i).GetName());
-				r.yc("emailaddress#" + (i + 1), _aAttendees.FP(i).GetEmailAddress());
+				r.yc("name#" + (i + 1), _aAttendees.Get(i).GetName());
+				r.yc("emailaddress#" + (i + 1), _aAttendees.Get(i).GetEmailAddress());
 			}
 
             _oRequest.ci(new UpdateItemOperation(), r, this);
