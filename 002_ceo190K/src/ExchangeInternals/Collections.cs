@@ -34,21 +34,18 @@ namespace ceo190K {
 	}
 
 	/// <summary>
-	/// The part's untyped list over an ArrayList: u counts, m and B read an entry.
+	/// The part's untyped list over an ArrayList: Size counts, Get reads an entry.
 	/// </summary>
 	internal class ObjectList : ArrayList {
 		public ObjectList() { }
 		public ObjectList(ICollection items) : base(items) { }
 		public ObjectList(int capacity) : base(capacity) { }
-		public int u() { return Count; }
-		public object m(int index) { return this[index]; }
-		public object B(int index) { return this[index]; }
-		/// <summary>Inserts an entry at a place.</summary>
-		public void m(int index, object value) { Insert(index, value); }
+		public int Size() { return Count; }
+		public object Get(int index) { return this[index]; }
 		/// <summary>The last entry.</summary>
-		public object x() { return Count == 0 ? null : this[Count - 1]; }
+		public object Last() { return Count == 0 ? null : this[Count - 1]; }
 		/// <summary>Sets the entry at a place.</summary>
-		public void I(object value, int index) { this[index] = value; }
+		public void Set(object value, int index) { this[index] = value; }
 	}
 
 	/// <summary>

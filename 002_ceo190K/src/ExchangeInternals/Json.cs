@@ -39,13 +39,13 @@ namespace ceo190K {
 		public int m() { return kind; }
 		public void f(int newKind) { kind = newKind; }
 		public ObjectList E() { return children; }
-		public JsonNode Y(int index) { return (JsonNode)children.B(index); }
+		public JsonNode Y(int index) { return (JsonNode)children.Get(index); }
 		public void D(JsonNode child) { children.Add(child); }
 		public void r() { children = new ObjectList(); }
 
 		/// <summary>Writes the node's value (its name is written by the object that holds it).</summary>
 		public void K(string indent, TextBuilder builder, bool pretty) {
-			bool container = kind == akk || kind == Q || children.u() > 0;
+			bool container = kind == akk || kind == Q || children.Size() > 0;
 			if (!container) {
 				if (value == null) {
 					builder.Append("null");
@@ -60,7 +60,7 @@ namespace ceo190K {
 			bool array = kind == Q;
 			string inner = indent + "  ";
 			builder.Append(array ? "[" : "{");
-			for (int i = 0; i < children.u(); i++) {
+			for (int i = 0; i < children.Size(); i++) {
 				JsonNode child = Y(i);
 				builder.Append(i > 0 ? "," : "");
 				if (pretty) {
@@ -71,7 +71,7 @@ namespace ceo190K {
 				}
 				child.K(inner, builder, pretty);
 			}
-			if (pretty && children.u() > 0) {
+			if (pretty && children.Size() > 0) {
 				builder.Append("\n").Append(indent);
 			}
 			builder.Append(array ? "]" : "}");

@@ -207,7 +207,7 @@ namespace ceo190K {
 				aik.Put(column, aik.Size());
 			}
 			int place = (int)aik.Get(column);
-			while (values.u() <= place) {
+			while (values.Size() <= place) {
 				values.Add(null);
 			}
 			values[place] = value;
@@ -222,7 +222,7 @@ namespace ceo190K {
 						Set(aik, values, name, Convert.ToString(outside.Get(name)));
 					}
 				}
-				while (values.u() < aik.Size()) {
+				while (values.Size() < aik.Size()) {
 					values.Add(null);
 				}
 				OperationItem published = settings.qX();

@@ -56,7 +56,7 @@ namespace ceo190K {
 
 		/// <summary>Publishes the rows read.</summary>
 		public void ev() {
-			B = rows.u();
+			B = rows.Size();
 			JsonRowReader.Publish(rows, documentValues ? outside : null, aik, settings, owner);
 			rows.Clear();
 		}

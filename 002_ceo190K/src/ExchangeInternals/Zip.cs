@@ -69,7 +69,7 @@ namespace ceo190K {
 			chh = 2;
 			try {
 				using (ZipArchiveWriter output = new ZipArchiveWriter(new FileStream(ArchiveFile, FileMode.Create, FileAccess.ReadWrite), NameEncoding())) {
-					for (int index = 0; index < O.u() && !chi; index++) {
+					for (int index = 0; index < O.Size() && !chi; index++) {
 						Ft(index, output);
 					}
 				}
@@ -82,7 +82,7 @@ namespace ceo190K {
 
 		/// <summary>Writes one entry: a folder (attribute 16) as its name, else the content of its file.</summary>
 		protected internal virtual void Ft(int index, ZipArchiveWriter output) {
-			ZipEntry entry = (ZipEntry)O.m(index);
+			ZipEntry entry = (ZipEntry)O.Get(index);
 			bool[] skip = new bool[1];
 			A(index, skip);
 			if (skip[0]) return;
@@ -116,7 +116,7 @@ namespace ceo190K {
 				for (int index = 0; index < a.f(); index++) {
 					ZipEntryHeader header = a.Q(index);
 					lX();
-					ZipEntry entry = (ZipEntry)O.m(index);
+					ZipEntry entry = (ZipEntry)O.Get(index);
 					entry.B(header.name);
 					entry.Z(Path.Combine(ExtractToPath, header.name.TrimStart('/')));
 					entry.K(header.attributes);
@@ -131,7 +131,7 @@ namespace ceo190K {
 
 		/// <summary>Extracts one entry of the archive read: a folder is created, a file written.</summary>
 		protected internal virtual void wl(int index) {
-			ZipEntry entry = (ZipEntry)O.m(index);
+			ZipEntry entry = (ZipEntry)O.Get(index);
 			try {
 				if ((entry.a & 16) != 0 || entry.r().EndsWith("/", StringComparison.Ordinal)) {
 					Directory.CreateDirectory(entry.iK());

@@ -385,8 +385,8 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     string pagingOffset="";
     string totalInView="";
     string includesLast="";
-    for(int index=0;index<e.u() && !done;index++){
-      ItemView response=(ItemView)e.B(index);
+    for(int index=0;index<e.Size() && !done;index++){
+      ItemView response=(ItemView)e.Get(index);
       // A response that carries TotalItemsInView is paging metadata, not a row.
       if(!AL.fM(response.Q("TotalItemsInView"))){
       
@@ -398,8 +398,8 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 
        //check the schema to ensure it matches the response structure
         ObjectList elements=response.u("ews:*");
-        for(int position=0;position<elements.u();position++){
-          string name=(string)elements.m(position);//the xml items are 4 prefixed 
+        for(int position=0;position<elements.Size();position++){
+          string name=(string)elements.Get(position);//the xml items are 4 prefixed 
           name=StringHelpers.Substring(name,4);//remove leading ews:
           if(columnNames.ContainsKey(name)){
 						string column=(string)columnNames.Get(name);
@@ -448,8 +448,8 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 	    string pagingOffset="";
 	    string totalInView="";
 	    string includesLast="";
-		for(int index=0;index<e.u() && !done;index++){
-	      ItemView response=((ItemView)e.B(index));
+		for(int index=0;index<e.Size() && !done;index++){
+	      ItemView response=((ItemView)e.Get(index));
 	      if(!AL.fM(response.Q("TotalItemsInView"))){
 	      
 	        pagingOffset=response.Q("IndexedPagingOffset");
@@ -459,8 +459,8 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 	      }else{
 			//get the names from the response
 			ObjectList names=response.u("*");
-			for(int position=0;position<names.u();position++){
-				string name=(string)names.m(position);
+			for(int position=0;position<names.Size();position++){
+				string name=(string)names.Get(position);
 				// Only names with both a prefix and a path separator can map to an indexed xpath.
 				if (name.Contains("_") && name.Contains(":"))
 				{
@@ -634,7 +634,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     ItemView response=((PublishedItem)result).D();//we need to serialise to a reponses object
     // A Folders query with no ews elements is not added as a row. Every other response is always
     // kept.
-    if(!base.c.ToLower().Equals("folders")||response.u("ews:*").u()>0){//ensure we preserve folder values if we have have got a result - that way we can see that nothing is in them!
+    if(!base.c.ToLower().Equals("folders")||response.u("ews:*").Size()>0){//ensure we preserve folder values if we have have got a result - that way we can see that nothing is in them!
     //search the responses for collections that we wish to simplify for the actual complex datatype collection
     //for recurrence style items, the recurrence object ends up looking like this
     //we have to find the complex structures that become arrays (they do when when there is more than one)
@@ -655,10 +655,10 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 
     // Exactly two recurrence child elements mean one type plus one duration, in either order. The
     // two checks below cover both orders.
-    if(recurrences.u()==2){//this is a complex element with two subsets - i.e. not the array - so would give erroneous data if we shortcut by JUST using indexers 
+    if(recurrences.Size()==2){//this is a complex element with two subsets - i.e. not the array - so would give erroneous data if we shortcut by JUST using indexers 
       //just look for the ones we want
-      string first=recurrences.B(0).ToString().Replace("recurrence_","");
-      string second=recurrences.B(1).ToString().Replace("recurrence_","");
+      string first=recurrences.Get(0).ToString().Replace("recurrence_","");
+      string second=recurrences.Get(1).ToString().Replace("recurrence_","");
 		  
 			if(recurrenceTypes.ToLower().IndexOf(first)>-1 && recurrenceDurations.ToLower().IndexOf(second)>-1){
 				int typeIndex=recurrenceTypes.ToLower().IndexOf(first);

@@ -40,8 +40,8 @@ namespace ceo190K {
 				check = !(cookies.Get(name) is ObjectList);
 				if (!check) {
 					ObjectList values = (ObjectList)cookies.Get(name);
-					for (int index = 0; index < values.u(); index++) {
-						string value = (string)values.B(index);
+					for (int index = 0; index < values.Size(); index++) {
+						string value = (string)values.Get(index);
 						context.Ul("cookie:" + K(name) + "#", value);
 						allCookies = allCookies + name + "=" + value + ";";
 					}
@@ -63,8 +63,8 @@ namespace ceo190K {
 				check = !(headers.Get(name) is ObjectList);
 				if (!check) {
 					ObjectList values = (ObjectList)headers.Get(name);
-					for (int index = 0; index < values.u(); index++) {
-						string value = (string)values.B(index);
+					for (int index = 0; index < values.Size(); index++) {
+						string value = (string)values.Get(index);
 						context.Ul("header:" + K(name) + "#", value);
 					}
 				}

@@ -63,8 +63,8 @@ namespace ceo190K {
          index = 0;
          // The scan stops as soon as both the folder and the manifest have been found; if a name
          // occurs more than once, only its first match is used.
-         while(index<O.u() && (metaInfIndex==-1 || manifestIndex==-1)) {
-            name = ((JarEntry)O.m(index)).r();
+         while(index<O.Size() && (metaInfIndex==-1 || manifestIndex==-1)) {
+            name = ((JarEntry)O.Get(index)).r();
             skip = !name.ToUpper().Equals("META-INF/");
             if (!skip) {
                metaInfIndex = index;
@@ -85,20 +85,20 @@ namespace ceo190K {
          if (!skip) {
             // The manifest is inserted at the front first, so the META-INF folder inserted after
             // it ends up ahead of it in the entry list.
-            O.m(0,new JarEntry());
-            ((JarEntry)O.m(0)).B("META-INF/MANIFEST.MF");
-            ((JarEntry)O.m(0)).Z(this.manifest);
-            ((JarEntry)O.m(0)).K(32);
-            ((JarEntry)O.m(0)).j("");
+            O.Insert(0,new JarEntry());
+            ((JarEntry)O.Get(0)).B("META-INF/MANIFEST.MF");
+            ((JarEntry)O.Get(0)).Z(this.manifest);
+            ((JarEntry)O.Get(0)).K(32);
+            ((JarEntry)O.Get(0)).j("");
             manifestIndex = 0;
          }
          skip = !(metaInfIndex==-1);
          if (!skip) {
-            O.m(0,new JarEntry());
-            ((JarEntry)O.m(0)).B("META-INF/");
-            ((JarEntry)O.m(0)).Z("");
-            ((JarEntry)O.m(0)).K(16);
-            ((JarEntry)O.m(0)).j("");
+            O.Insert(0,new JarEntry());
+            ((JarEntry)O.Get(0)).B("META-INF/");
+            ((JarEntry)O.Get(0)).Z("");
+            ((JarEntry)O.Get(0)).K(16);
+            ((JarEntry)O.Get(0)).j("");
             // Inserting the folder at index 0 shifted the manifest down by one, so its index must
             // follow.
             manifestIndex++;
@@ -107,12 +107,12 @@ namespace ceo190K {
          // text, the existing content is left alone.
          skip = this.manifest.Equals("");
          if (!skip) {
-            ((JarEntry)O.m(manifestIndex)).Z(this.manifest);
+            ((JarEntry)O.Get(manifestIndex)).Z(this.manifest);
          }
          this.writeMetaInfDirectory = true;
          // This is checked after the text above has been applied, so a default manifest is written
          // only when the entry still has no content.
-         writeDefaultManifest = ((JarEntry)O.m(manifestIndex)).iK().Equals("");
+         writeDefaultManifest = ((JarEntry)O.Get(manifestIndex)).iK().Equals("");
          base.ld();
       }
       public override void lM() {
@@ -121,20 +121,20 @@ namespace ceo190K {
          // than keeping an earlier value.
          this.manifest = "";
          int index = 0;
-         while(index<O.u()) {
-            String name = ((JarEntry)O.m(index)).r().ToUpper();
+         while(index<O.Size()) {
+            String name = ((JarEntry)O.Get(index)).r().ToUpper();
             // Manifest names are matched without regard to case and with or without a leading
             // slash; only the first match is read.
             bool skip = !name.Equals("META-INF/MANIFEST.MF") && !name.Equals("/META-INF/MANIFEST.MF");
             if (!skip) {
-               this.manifest = ((JarEntry)O.m(index)).iK();
+               this.manifest = ((JarEntry)O.Get(index)).iK();
                break;
             }
             index++;
          }
       }
       protected internal override void Ft(int index,ZipArchiveWriter output) {
-         String name = ((JarEntry)O.m(index)).r().ToUpper();
+         String name = ((JarEntry)O.Get(index)).r().ToUpper();
          ZipEntryHeader entry;
          byte[] content;
          // Both flags are cleared on first use, so the folder and the default manifest are each
@@ -181,7 +181,7 @@ namespace ceo190K {
          base.Ft(index,output);
       }
       protected internal override void wl(int index) {
-         String name = ((JarEntry)O.m(index)).r().ToUpper();
+         String name = ((JarEntry)O.Get(index)).r().ToUpper();
          // A manifest entry is produced from the stored manifest text rather than through the base
          // path, unless that text is empty or chi is set.
          bool useBase = !name.Equals("META-INF/MANIFEST.MF") && !name.Equals("/META-INF/MANIFEST.MF") || this.manifest.Equals("")||chi;

@@ -90,7 +90,7 @@ namespace ceo190K
 								// Add New Node With Value
 								JsonNode leaf = new JsonNode("", text);
 								// This is the case where a list is put on a list like //Contacts[0]/Contact/Email
-								if (current.E().u() > 0 && current.Y(0).T().Equals("Row")) {
+								if (current.E().Size() > 0 && current.Y(0).T().Equals("Row")) {
 									JsonNode row = new JsonNode("Row", "", JsonNode.Q);
 									row.D(leaf);
 									current.D(row); // Add to last Element in Row List
@@ -107,14 +107,14 @@ namespace ceo190K
 						int foundAt=-1;
 						// The search stops once position reaches the index, so foundAt is the
 						// match at the requested index, or the last match seen.
-						for (int j=0;j<current.E().u() && position<index;j++) {
+						for (int j=0;j<current.E().Size() && position<index;j++) {
 							if (current.Y(j).T().Equals(name)) {
 								found = true;
 								foundAt = j;
 								// For a final list value, position jumps to the child count of
 								// that node, so the new value is appended to it.
 								if (last && ((type == JsonNode.Q && !name.Equals("Row")) || (amp && current.Y(j).m()==JsonNode.Q))) {
-									position = current.Y(j).E().u()-1;
+									position = current.Y(j).E().Size()-1;
 								} else
 									position++;
 							}
@@ -132,13 +132,13 @@ namespace ceo190K
 									if (last) {current=current.Y(foundAt);current.G(text);}
 									else current=current.Y(foundAt);
 								} else {
-									if (foundAt >= 0 && foundAt < current.E().u()) {
+									if (foundAt >= 0 && foundAt < current.E().Size()) {
 										JsonNode existing = current.Y(foundAt);
 										if (last) {
 											// A scalar that gets a second value becomes a list:
 											// its old value moves into an unnamed child and the
 											// new value is added after it.
-											if (existing.E().u()==0 && existing.m() != JsonNode.Q) {
+											if (existing.E().Size()==0 && existing.m() != JsonNode.Q) {
 												JsonNode moved = new JsonNode("",existing.G(),existing.m());
 												existing.G(""); existing.f(JsonNode.Q); existing.D(moved);
 											}
@@ -168,12 +168,12 @@ namespace ceo190K
 													// A new row is appended only when the index is one
 													// past the last row; any other index reuses the last
 													// row.
-													if (index==existing.E().u()) {
+													if (index==existing.E().Size()) {
 														JsonNode row = new JsonNode("Row", "", JsonNode.Q);
 														existing.D(row);
 														current=row;
 													} else
-														current=existing.Y(existing.E().u()-1);
+														current=existing.Y(existing.E().Size()-1);
 												}
 											}
 										}
@@ -204,7 +204,7 @@ namespace ceo190K
 										// When the first "Row" appears, each existing sibling that
 										// is not a row is renamed to "Row" and its content is
 										// moved into a child.
-										for (int j=0;j<current.E().u();j++) if (!current.Y(j).T().Equals("Row")) {
+										for (int j=0;j<current.E().Size();j++) if (!current.Y(j).T().Equals("Row")) {
 											JsonNode existing = current.Y(j); JsonNode moved = new JsonNode(existing.T(),existing.G(),existing.m()); existing.L("Row"); existing.G(""); existing.f(JsonNode.Q); existing.D(moved);
 										}
 										if (current.m() == JsonNode.akk) current.f(JsonNode.Q);
@@ -233,14 +233,14 @@ namespace ceo190K
 									// Pointing to something that doesn't exist
 									} else if (last && type == JsonNode.Q) {
 										JsonNode entry = current.Y(foundAt);
-										if (entry.E().u() > 0 && entry.Y(0).T().Equals("Row")) {
+										if (entry.E().Size() > 0 && entry.Y(0).T().Equals("Row")) {
 											entry = new JsonNode("Row", "", JsonNode.Q);
 											entry.D(new JsonNode("", text));
 										} else {
 											entry = new JsonNode("", text);
 										}
 										current.Y(foundAt).D(entry);
-									} else if (last && existing.E().u()==0 && existing.m() != JsonNode.Q) {
+									} else if (last && existing.E().Size()==0 && existing.m() != JsonNode.Q) {
 										JsonNode moved = new JsonNode("",existing.G(),existing.m());
 										existing.G(""); existing.f(JsonNode.Q); existing.D(moved);
 										JsonNode leaf = new JsonNode("",text,type);
@@ -308,8 +308,8 @@ namespace ceo190K
 
 		public override string ToString() {
 			TextBuilder builder = new TextBuilder();
-			for (int i = 0; i < rootNodes.u(); i++)
-				((JsonNode) rootNodes.B(i)).K("", builder, J);
+			for (int i = 0; i < rootNodes.Size(); i++)
+				((JsonNode) rootNodes.Get(i)).K("", builder, J);
 			string result;
 			// A result that holds only an empty array or an empty object comes out as an empty
 			// string.

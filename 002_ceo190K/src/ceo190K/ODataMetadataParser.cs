@@ -155,8 +155,8 @@ namespace ceo190K {
             metadata.I = dga;
             bool sortColumns = AL.tH(dfv.nU("sortcolumns"), true);
             if (includeEntityTypes) {
-                for (int index = 0; index < pendingComplexTypes.u(); index++) {
-                    EdmPendingComplexType pending = (EdmPendingComplexType)pendingComplexTypes.B(index);
+                for (int index = 0; index < pendingComplexTypes.Size(); index++) {
+                    EdmPendingComplexType pending = (EdmPendingComplexType)pendingComplexTypes.Get(index);
                     EdmProperty pendingColumn = pending.j;
                     foreach (EdmSchema schema in metadata.U) {
                         if (schema.i.ContainsKey(pending.R)) {

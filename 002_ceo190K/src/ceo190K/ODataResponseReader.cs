@@ -727,7 +727,7 @@ namespace ceo190K {
                 // before it, fullurl gets index 3 and the list is padded to 3 entries first.
                 if (!columns.ContainsKey("fullurl")) {
                     columns.Put("fullurl", columns.Size());
-                    while (values.u() < columns.Size() - 1) {
+                    while (values.Size() < columns.Size() - 1) {
                         values.Add(null);
                     }
                     values.Add(fullUrl);
@@ -825,19 +825,19 @@ namespace ceo190K {
         /// the value sits at the new column's position.
         /// </summary>
         public void u() {
-            if (((nextPageBuilder.Length() > 0 || NextLink != null) && ail.u() > 0)) {
+            if (((nextPageBuilder.Length() > 0 || NextLink != null) && ail.Size() > 0)) {
                 nextPageBuilder.Append((nextPageBuilder.Length() > 0 && NextLink != null ? "|" + NextLink : NextLink != null ? NextLink : ""));
-                int count = ((ObjectList)ail.x()).u();
+                int count = ((ObjectList)ail.Last()).Size();
                 while (count < aik.Size()) {
-                    ((ObjectList)ail.x()).Add(null);
+                    ((ObjectList)ail.Last()).Add(null);
                     count++;
                 }
                 aik.Put("meta:nextpage", aik.Size());
-                ((ObjectList)ail.x()).Add(nextPageBuilder.ToString());
+                ((ObjectList)ail.Last()).Add(nextPageBuilder.ToString());
             }
             // The row count is taken before the base reader is finished, so gg can tell whether
             // the page was empty.
-            RowCount = ail.u();
+            RowCount = ail.Size();
             this.A();
         }
         public void g(string name) {

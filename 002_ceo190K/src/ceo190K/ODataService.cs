@@ -497,10 +497,10 @@ namespace ceo190K {
                         }
                     }
 
-                    for(int index = 0; index < contents.u(); index++) {
+                    for(int index = 0; index < contents.Size(); index++) {
                         ODataResponseReader reader = new ODataResponseReader(dfv);
                         reader.yG(format);
-                        string content = (string)contents.m(index);
+                        string content = (string)contents.Get(index);
                         string error = ResponseErrors.l(content,format,"","", AL.Qb(ODataErrorPaths.r), AL.Qb(ODataErrorPaths.g), null);
 
                         if(!AL.fM(error) && continueOnError) {

@@ -108,13 +108,13 @@ namespace System.Data.CData.OAuthUtilities {
 			return m_Hashtable;
 		}
 		public int GetParamCount() {
-			return m_Hashtable.u();
+			return m_Hashtable.Size();
 		}
 		public string GetParamName(int index) {
-			return ((OAuthParameter)m_Hashtable.B(index)).W();
+			return ((OAuthParameter)m_Hashtable.Get(index)).W();
 		}
 		public string GetParamValue(int index) {
-			return ((OAuthParameter)m_Hashtable.B(index)).Q();
+			return ((OAuthParameter)m_Hashtable.Get(index)).Q();
 		}
 
 		public string GetLastResponse() {
@@ -307,9 +307,9 @@ namespace System.Data.CData.OAuthUtilities {
 		private int ContainsKeyValue(string key, bool isURL)
 		{
 			key = key.ToLower();
-			for(int i = 0; i < m_Hashtable.u(); i++)
+			for(int i = 0; i < m_Hashtable.Size(); i++)
 			{
-				OAuthParameter h = (OAuthParameter)m_Hashtable.B(i);
+				OAuthParameter h = (OAuthParameter)m_Hashtable.Get(i);
 				if( (h.u() == isURL) && (h.W().Equals(key)) ) {
 					return i;
 				}
@@ -328,13 +328,13 @@ namespace System.Data.CData.OAuthUtilities {
 		//sort key=value pairs by key, then by value
 		private void SortParams(ObjectList list)
 		{
-			int count = list.u();
+			int count = list.Size();
 			for (int i = 0; i < count; i++)
 			{
 				for (int j = count - 1; j > i; j--)
 				{
-					string LH = (string)list.B(j - 1);
-					string RH = (string)list.B(j);
+					string LH = (string)list.Get(j - 1);
+					string RH = (string)list.Get(j);
 					string LHKey, LHValue, RHKey, RHValue;
 
 					int lhIndex = LH.IndexOf('=');
@@ -358,10 +358,10 @@ namespace System.Data.CData.OAuthUtilities {
 					}
 
 					if(lhIndex == -1) {
-						list.I(LH + "=", j - 1);
+						list.Set(LH + "=", j - 1);
 					}
 					if(rhIndex == -1) {
-						list.I(RH + "=", j);
+						list.Set(RH + "=", j);
 					}
 
 					bool isGreater;
@@ -371,8 +371,8 @@ namespace System.Data.CData.OAuthUtilities {
 						isGreater = ( string.CompareOrdinal(LHValue, RHValue) > 0 );
 					}
 					if (isGreater) {
-						list.I(RH, j - 1);
-						list.I(LH, j);
+						list.Set(RH, j - 1);
+						list.Set(LH, j);
 					}
 				}
 			}
@@ -454,9 +454,9 @@ namespace System.Data.CData.OAuthUtilities {
 			//Create a temporary list to encode
 			ObjectList alEncode = new ObjectList();
 
-			for (i=0; i<m_Hashtable.u(); i++)
+			for (i=0; i<m_Hashtable.Size(); i++)
 			{
-				OAuthParameter h = (OAuthParameter)m_Hashtable.B(i);
+				OAuthParameter h = (OAuthParameter)m_Hashtable.Get(i);
 				// Only parameters flagged by u() are signed, and realm is always left out. Values
 				// read from a response are stored with false as the third argument, so they never
 				// reach the base string.
@@ -479,27 +479,27 @@ namespace System.Data.CData.OAuthUtilities {
 				ParseKeyValue(Path, "&", form_hashtable);
 				ObjectList tempFormtable = new ObjectList();
 
-				for (i=0; i<form_hashtable.u(); i++)
+				for (i=0; i<form_hashtable.Size(); i++)
 				{
 					tempFormtable.Clear();
-					ParseKeyValue((string)form_hashtable.B(i), "=", tempFormtable); 
+					ParseKeyValue((string)form_hashtable.Get(i), "=", tempFormtable); 
 					//these are already encoded
-					if( tempFormtable.u() >= 1 ) {
+					if( tempFormtable.Size() >= 1 ) {
 						// Query and form pairs are taken as already encoded and are not encoded
 						// again. A pair with no '=' is signed with an empty value, as in "a=".
-						alEncode.Add((string)tempFormtable.B(0) + "=" + (tempFormtable.u() < 2 ? "" : (string)tempFormtable.B(1)));
+						alEncode.Add((string)tempFormtable.Get(0) + "=" + (tempFormtable.Size() < 2 ? "" : (string)tempFormtable.Get(1)));
 					}
 				}
 			}
-			if (alEncode.u() > 0)
+			if (alEncode.Size() > 0)
 			{
 				TextBuilder tempSB = new TextBuilder();
 				SortParams(alEncode);
-				for (i=0; i < alEncode.u(); i++) {
+				for (i=0; i < alEncode.Size(); i++) {
 					// '+' is turned into %20 after sorting, so a form-encoded space signs the same
 					// way as a percent-encoded one.
-					tempSB.Append(AL.Oy((string)alEncode.B(i), "+", "%20"));
-					if (i != (alEncode.u()-1)){
+					tempSB.Append(AL.Oy((string)alEncode.Get(i), "+", "%20"));
+					if (i != (alEncode.Size()-1)){
 						tempSB.Append('&');
 					}
 				}
@@ -596,9 +596,9 @@ namespace System.Data.CData.OAuthUtilities {
 			}
 			/*
 			Finally build our authentication string */
-			for (int i=0; i<m_Hashtable.u(); i++)
+			for (int i=0; i<m_Hashtable.Size(); i++)
 			{
-				OAuthParameter h = (OAuthParameter)m_Hashtable.B(i);
+				OAuthParameter h = (OAuthParameter)m_Hashtable.Get(i);
 				if(h.u())
 				{
 					sb.Append(h.W());
@@ -697,10 +697,10 @@ namespace System.Data.CData.OAuthUtilities {
 				ParseKeyValue(strResp, "&", HT);
 
 				ObjectList TokenKVPairs = new ObjectList();
-				for (index=0; index<HT.u(); index++)
+				for (index=0; index<HT.Size(); index++)
 				{
 					TokenKVPairs.Clear();
-					string temp = (string)HT.B(index);
+					string temp = (string)HT.Get(index);
 					// The '=' must sit neither first nor last. "a=" falls through, giving key "a="
 					// and an empty value, and "=x" gives key "=x".
 					if((temp.IndexOf('=') > 0) && ( temp.IndexOf('=') < (temp.Length - 1) ) ) {
@@ -718,11 +718,11 @@ namespace System.Data.CData.OAuthUtilities {
 							TokenKVPairs.Add("");
 						}
 					}
-					m_Hashtable.Add(new OAuthParameter((string)TokenKVPairs.B(0),(string)TokenKVPairs.B(1), false) );
+					m_Hashtable.Add(new OAuthParameter((string)TokenKVPairs.Get(0),(string)TokenKVPairs.Get(1), false) );
 				}//for
 			}
-			for (int i = 0; i < m_Hashtable.u(); i++) {
-				OAuthParameter h = (OAuthParameter)m_Hashtable.B(i);
+			for (int i = 0; i < m_Hashtable.Size(); i++) {
+				OAuthParameter h = (OAuthParameter)m_Hashtable.Get(i);
 				if(!h.u()) {
 					String x = h.W().ToLower();
 					// Key matching ignores case, and both 1.0's oauth_token and 2.0's access_token
@@ -745,7 +745,7 @@ namespace System.Data.CData.OAuthUtilities {
 		public void AddOrUpdateParam(string key, string value) {
 			int index = ContainsKeyValue(key, true);
 			if (index >= 0) {
-				((OAuthParameter)m_Hashtable.B(index)).E(value);
+				((OAuthParameter)m_Hashtable.Get(index)).E(value);
 			}
 			else {
 				m_Hashtable.Add(new OAuthParameter(key, value));
@@ -892,9 +892,9 @@ namespace System.Data.CData.OAuthUtilities {
 				}
 
 				ODataList<string> alSkipList = new ODataList<string>();
-				for (int i=0; i<m_Hashtable.u(); i++)
+				for (int i=0; i<m_Hashtable.Size(); i++)
 				{
-					OAuthParameter h = (OAuthParameter)m_Hashtable.B(i);
+					OAuthParameter h = (OAuthParameter)m_Hashtable.Get(i);
 					if(h.u())
 					{
 						string LHKey = EncodeParam(h.W(), OauthVersion);
@@ -1062,9 +1062,9 @@ namespace System.Data.CData.OAuthUtilities {
 						AddParamIfMissing("redirect_uri",CallbackURL);
 					}
 
-					for (int i=0; i<m_Hashtable.u(); i++)
+					for (int i=0; i<m_Hashtable.Size(); i++)
 					{
-						OAuthParameter h = (OAuthParameter)m_Hashtable.B(i);
+						OAuthParameter h = (OAuthParameter)m_Hashtable.Get(i);
 						if(h.u())
 						{
 							authURL.Append(EncodeParam(h.W(), OauthVersion));
