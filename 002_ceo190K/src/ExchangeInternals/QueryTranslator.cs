@@ -73,15 +73,15 @@ namespace ceo190K {
 		T Current { get; }
 	}
 
-	/// <summary>A cursor over a map's keys: nM moves on, nd gives the key.</summary>
+	/// <summary>A cursor over a map's keys: MoveNext moves on, Key gives the key.</summary>
 	internal sealed class KeyCursor {
 		private readonly IEnumerator keys;
 
 		public KeyCursor(ICollection keys) {
 			this.keys = new ArrayList(keys).GetEnumerator();
 		}
-		public bool nM() { return keys.MoveNext(); }
-		public object nd() { return keys.Current; }
+		public bool MoveNext() { return keys.MoveNext(); }
+		public object Key() { return keys.Current; }
 	}
 
 	/// <summary>A column listing asked whether it holds a column (H).</summary>

@@ -35,8 +35,8 @@ namespace ceo190K {
 			string allCookies = "";
 			KeyCursor names = cookies.GetKeyCursor();
 			bool check;
-			while (names.nM()) {
-				string name = (string)names.nd();
+			while (names.MoveNext()) {
+				string name = (string)names.Key();
 				check = !(cookies.Get(name) is ObjectList);
 				if (!check) {
 					ObjectList values = (ObjectList)cookies.Get(name);
@@ -58,8 +58,8 @@ namespace ceo190K {
 		public static void x(OperationContext context, OrderedNameMap headers) {
 			KeyCursor names = headers.GetKeyCursor();
 			bool check;
-			while (names.nM()) {
-				string name = (string)names.nd();
+			while (names.MoveNext()) {
+				string name = (string)names.Key();
 				check = !(headers.Get(name) is ObjectList);
 				if (!check) {
 					ObjectList values = (ObjectList)headers.Get(name);

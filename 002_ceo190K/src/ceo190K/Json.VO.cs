@@ -383,8 +383,8 @@ namespace ceo190K {
 						}
 						if (I && amf.o().o() > aly.V()) {
 							KeyCursor keys = amc.GetKeyCursor();
-							while (keys.nM()) {
-								string key = (string) keys.nd();
+							while (keys.MoveNext()) {
+								string key = (string) keys.Key();
 								string column = (B) ? ((string)amc.Get(key)).ToLower() : ((string)amc.Get(key));
 								if (amf.o().ContainsKey(column))
 									ordinals.Put(column, (int)amf.o().p(column));

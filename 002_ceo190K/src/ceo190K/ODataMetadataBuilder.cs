@@ -342,12 +342,12 @@ namespace ceo190K {
 
         private void CopyExtraProperties(ODataColumn column, TypedHashtable<string, string> properties) {
             KeyCursor keys = properties.GetKeyCursor();
-            while (keys.nM()) {
+            while (keys.MoveNext()) {
                 if (column.dgm == null) {
                     column.dgm = new TypedHashtable<string, string>();
                 }
 
-                string key = (string)keys.nd();
+                string key = (string)keys.Key();
                 column.dgm.Put(key, properties.Get(key));
             }
         }

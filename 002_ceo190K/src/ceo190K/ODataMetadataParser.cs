@@ -168,8 +168,8 @@ namespace ceo190K {
             foreach (EdmSchema schema in metadata.U) {
                 schema.O.Sort(new EdmEntitySet());
                 KeyCursor keys = schema.B.GetKeyCursor();
-                while (keys.nM()) {
-                    EdmEntityType entityType = schema.B.Get((string)keys.nd());
+                while (keys.MoveNext()) {
+                    EdmEntityType entityType = schema.B.Get((string)keys.Key());
                     foreach (EdmProperty column in entityType.K) {
                         if (entityType.h.Contains(column.u) || entityType.h.Contains(schema.I + "." + column.u)) {
                             column.D = true;
@@ -179,8 +179,8 @@ namespace ceo190K {
                 }
                 if (sortColumns) {
                     keys = schema.B.GetKeyCursor();
-                    while (keys.nM()) {
-                        EdmEntityType entityType = schema.B.Get((string)keys.nd());
+                    while (keys.MoveNext()) {
+                        EdmEntityType entityType = schema.B.Get((string)keys.Key());
                         entityType.K.Sort(new EdmProperty());
                         entityType.U.Sort(new EdmNavigationProperty());
                         foreach (EdmNavigationProperty navigation in entityType.U) {

@@ -2693,9 +2693,9 @@ namespace ceo190K
                     keyPath.Append(resourcePath).Append("(");
                     KeyCursor iterator = this.KeyValues.GetKeyCursor();
                     bool first = true;
-                    while (iterator.nM())
+                    while (iterator.MoveNext())
                     {
-                        ColumnInfo column = (ColumnInfo)iterator.nd();
+                        ColumnInfo column = (ColumnInfo)iterator.Key();
                         string dataType = column.GetExtraInfo("other:internaldatatype");
                         string name = column.GetExtraInfo("other:internalcolumnname");
                         if (AL.fM(name))

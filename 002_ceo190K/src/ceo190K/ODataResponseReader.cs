@@ -580,8 +580,8 @@ namespace ceo190K {
                 // Outside navigation mode, collection mappings are merged into the main map, since
                 // jsonReader takes only one map.
                 KeyCursor iterator = collectionMap.GetKeyCursor();
-                while (iterator.nM()) {
-                    string path = (string)iterator.nd();
+                while (iterator.MoveNext()) {
+                    string path = (string)iterator.Key();
                     map.Put(path, collectionMap.Get(path));
                 }
                 for (int index = 0; index < settings.ni("elementmap:path"); index++) {
@@ -733,11 +733,11 @@ namespace ceo190K {
                     values.Add(fullUrl);
                 }
                 KeyCursor iterator = headers.GetKeyCursor();
-                while (iterator.nM()) {
+                while (iterator.MoveNext()) {
                     // Header rows start at index 1. The cookie row takes the index after the last
                     // header.
                     index++;
-                    string name = (string)iterator.nd();
+                    string name = (string)iterator.Key();
                     settings.qX().ch("odata:header_name", name, index);
                     settings.qX().ch("odata:header_value", (string)headers.Get(name), index);
                 }
@@ -745,8 +745,8 @@ namespace ceo190K {
             if (cookies != null) {
                 TextBuilder builder = new TextBuilder();
                 KeyCursor iterator = cookies.GetKeyCursor();
-                while (iterator.nM()) {
-                    string name = (string)iterator.nd();
+                while (iterator.MoveNext()) {
+                    string name = (string)iterator.Key();
                     // Cookies are joined as "name=value" pairs separated by "; ".
                     builder.Append((builder.Length() > 0 ? "; " : "")).Append(name).Append("=").Append(cookies.Get(name));
                 }

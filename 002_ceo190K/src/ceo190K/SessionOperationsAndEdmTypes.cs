@@ -24,8 +24,8 @@ namespace ceo190K {
       TextBuilder cookies = new TextBuilder();
       OrderedNameMap cookieStore = T.k();
 
-      for (KeyCursor keys = cookieStore.GetKeyCursor(); keys.nM(); ) {
-        String key = (String) keys.nd();
+      for (KeyCursor keys = cookieStore.GetKeyCursor(); keys.MoveNext(); ) {
+        String key = (String) keys.Key();
         cookies.Append(((cookies.Length() > 0) ? "\r\n" : "")).Append(key + "=" + cookieStore.Get(key));
       }
       context.Ul("cookies", cookies.ToString());

@@ -272,8 +272,8 @@ namespace ceo190K {
 					// Attributes copied from the service document go out first, so the fixed
 					// columns below overwrite any with the same name.
 					KeyCursor attributeNames = entities.j(index).p.GetKeyCursor();
-					while (attributeNames.nM()) {
-						string key = (string)attributeNames.nd();
+					while (attributeNames.MoveNext()) {
+						string key = (string)attributeNames.Key();
 						string value = (string)entities.j(index).p.Get(key);
 						SetValue(key, value);
 					}
@@ -293,9 +293,9 @@ namespace ceo190K {
 					int position = 0;
 					if (headers != null) {
 						KeyCursor headerNames = headers.GetKeyCursor();
-						while (headerNames.nM()) {
+						while (headerNames.MoveNext()) {
 							position++;
-							string headerName = (string)headerNames.nd();
+							string headerName = (string)headerNames.Key();
 							SetIndexedValue("odata:header_name", headerName, position);
 							SetIndexedValue("odata:header_value", (string)headers.Get(headerName), position);
 						}
@@ -304,8 +304,8 @@ namespace ceo190K {
 					if (cookies != null) {
 						TextBuilder cookieText = new TextBuilder();
 						KeyCursor cookieNames = cookies.GetKeyCursor();
-						while (cookieNames.nM()) {
-							string cookieName = (string)cookieNames.nd();
+						while (cookieNames.MoveNext()) {
+							string cookieName = (string)cookieNames.Key();
 							// Cookies are joined as "a=1; b=2", with no separator before the
 							// first.
 							cookieText.Append(cookieText.Length() > 0 ? "; " : "").Append(cookieName).Append("=").Append(cookies.Get(cookieName));

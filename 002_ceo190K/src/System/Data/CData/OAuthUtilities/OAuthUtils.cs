@@ -796,8 +796,8 @@ namespace System.Data.CData.OAuthUtilities {
 			}
 			if (Headers != null) {
 				KeyCursor HeaderKeys = Headers.GetKeyCursor();
-				while (HeaderKeys.nM()) {
-					string Key = HeaderKeys.nd().ToString();
+				while (HeaderKeys.MoveNext()) {
+					string Key = HeaderKeys.Key().ToString();
 					HttpConfigObj.A(Key, Headers.Get(Key).ToString());
 				}
 			}
@@ -917,8 +917,8 @@ namespace System.Data.CData.OAuthUtilities {
 				}
 
 				KeyCursor dec = ExtraParams.GetKeyCursor();
-				while( dec.nM() ) {
-					string key = (string)dec.nd();
+				while( dec.MoveNext() ) {
+					string key = (string)dec.Key();
 					if(!alSkipList.Contains(key)) {
 						sb.Append(key);
 						sb.Append('=');
@@ -1023,8 +1023,8 @@ namespace System.Data.CData.OAuthUtilities {
 			if (extraParams.Size() > 0)
 			{
 				KeyCursor AKeys = extraParams.GetKeyCursor();
-				while(AKeys.nM()) {
-					object Key = AKeys.nd();
+				while(AKeys.MoveNext()) {
+					object Key = AKeys.Key();
 					string Value = (string)extraParams.Get(Key);
 					// "fromresponse" is a placeholder replaced by the token obtained earlier.
 					if((Key.Equals("token") || Key.Equals("oauth_token")) && Value.Equals("fromresponse")) {
@@ -1110,8 +1110,8 @@ namespace System.Data.CData.OAuthUtilities {
 			}
 
 			KeyCursor Iter = extraParams.GetKeyCursor();
-			while(Iter.nM()) {
-				String Key = (String)Iter.nd();
+			while(Iter.MoveNext()) {
+				String Key = (String)Iter.Key();
 				sb.Append("&" + Key + "=" + AL.ff((string)extraParams.Get(Key)));
 			}
 			HttpPostData.r(sb.ToString());
