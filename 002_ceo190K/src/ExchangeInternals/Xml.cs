@@ -284,9 +284,9 @@ namespace ceo190K {
 	}
 
 	/// <summary>
-	/// Builds an XML fragment from paths: B("t:A/t:B", value) writes value into nested elements,
+	/// Builds an XML fragment from paths: Set("t:A/t:B", value) writes value into nested elements,
 	/// "t:A/t:B[1]" addresses the second element of that name, "t:A/t:B@Key" an attribute.
-	/// With H(true) the fragment starts with an XML declaration.
+	/// With WriteDeclaration(true) the fragment starts with an XML declaration.
 	/// </summary>
 	internal class XmlPathBuilder {
 		private sealed class Node {
@@ -299,9 +299,9 @@ namespace ceo190K {
 		private readonly Node root = new Node();
 		private bool declaration;
 
-		public void H(bool value) { declaration = value; }
+		public void WriteDeclaration(bool value) { declaration = value; }
 
-		public void B(string path, string value) {
+		public void Set(string path, string value) {
 			string attribute = null;
 			int at = path.LastIndexOf('@');
 			if (at >= 0 && path.IndexOf('/', at) < 0) {

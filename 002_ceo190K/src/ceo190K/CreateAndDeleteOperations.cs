@@ -121,7 +121,7 @@ namespace ceo190K {
 
 		private string BuildFolderXml( string folderName ) {
 			XmlPathBuilder xml = new XmlPathBuilder();
-			xml.H( false );
+			xml.WriteDeclaration( false );
 			string basePath = this.N( folderName );
 			for ( int index = 0; index < O.ni( "fieldname" ); index++ ) {
 				// "_Aggregate" is stripped from the name here, before the test below runs.
@@ -169,16 +169,16 @@ namespace ceo190K {
 					}
 					// {key} is dropped from the element path. The key value is written separately
 					// as an @Key attribute on the element just before the marker.
-					xml.B( path.Replace( "{key}", "" ), O.Un( "fieldvalue", index ) );
+					xml.Set( path.Replace( "{key}", "" ), O.Un( "fieldvalue", index ) );
 					flag = AL.fM( otherIndex );
 					if ( !flag ) {
 						flag = path.IndexOf( "{key}" ) <= -1;
 						if ( !flag ) {
 							// The attribute goes on the element that precedes {key}. For example,
 							// "t:A/t:B{key}/t:C" puts @Key on "t:A/t:B".
-							xml.B( StringHelpers.Substring( path, 0, path.IndexOf( "{key}" ) ) + "@Key", otherIndex );
+							xml.Set( StringHelpers.Substring( path, 0, path.IndexOf( "{key}" ) ) + "@Key", otherIndex );
 						} else {
-							xml.B( path + "@Key", otherIndex );
+							xml.Set( path + "@Key", otherIndex );
 						}
 					}
 				}
@@ -332,7 +332,7 @@ namespace ceo190K {
 		private string BuildItemXml( string folderName ) {
 			XmlPathBuilder xml = new XmlPathBuilder();
 			SimpleList < string > usedPaths = new SimpleList < string >();
-			xml.H( false );
+			xml.WriteDeclaration( false );
 			string basePath = this.N( folderName );
 			for ( int index = 0; index < O.ni( "fieldname" ); index++ ) {
 				string fieldName = O.Un( "fieldname", index ).Replace( "_Aggregate", "" );
@@ -382,7 +382,7 @@ namespace ceo190K {
 						// counting from the bare path.
 						path = string.Concat( parts );
 					}
-					xml.B( path.Replace( "{key}", "" ), O.Un( "fieldvalue", index ) );
+					xml.Set( path.Replace( "{key}", "" ), O.Un( "fieldvalue", index ) );
 					usedPaths.Add( path );
 					flag = AL.fM( otherIndex );
 					if ( !flag ) {
@@ -391,7 +391,7 @@ namespace ceo190K {
 						// element do not emit a second @Key.
 						flag = path.IndexOf( "{key}" ) <= -1 || !( usedPaths.IndexOf( StringHelpers.Substring( path, 0, path.IndexOf( "{key}" ) ) + "@Key" ) < 0 );
 						if ( !flag ) {
-							xml.B( StringHelpers.Substring( path, 0, path.IndexOf( "{key}" ) ) + "@Key", otherIndex );
+							xml.Set( StringHelpers.Substring( path, 0, path.IndexOf( "{key}" ) ) + "@Key", otherIndex );
 							usedPaths.Add( StringHelpers.Substring( path, 0, path.IndexOf( "{key}" ) ) + "@Key" );
 						} else {
 							// This branch only runs when the path has no {key} marker. The
@@ -399,7 +399,7 @@ namespace ceo190K {
 							// been written already.
 							flag = path.IndexOf( "{key}" ) >= 0 || !( usedPaths.IndexOf( path + "@Key" ) < 0 );
 							if ( !flag ) {
-								xml.B( path + "@Key", otherIndex );
+								xml.Set( path + "@Key", otherIndex );
 								usedPaths.Add( path + "@Key" );
 							}
 						}

@@ -146,7 +146,7 @@ namespace ceo190K {
             var changes = new XmlPathBuilder();
             var setFields = new SimpleList<string>();
             var map = new TypedHashtable<string, string>();
-            changes.H(false);
+            changes.WriteDeclaration(false);
             string elementName = N(tableName);
             var paths = new SimpleList<WrittenField>();
             for (int i = 0; i < O.ni("fieldname"); i++) {
@@ -287,7 +287,7 @@ namespace ceo190K {
                 while (fieldEnumerator.MoveNext()) {
                     string field = fieldEnumerator.get_Current();
                     if (map.ContainsKey(field)) {
-                        changes.B(field, map.Get(field));
+                        changes.Set(field, map.Get(field));
                     }
                 }
             } finally {

@@ -117,7 +117,7 @@ namespace ceo190K {
     /// </summary>
     private string GenerateUpdateFields(string folderName) {
       XmlPathBuilder sb = new XmlPathBuilder();
-      sb.H(false);
+      sb.WriteDeclaration(false);
       string updateTag = N(folderName);
 
       int x = 0;
@@ -140,12 +140,12 @@ namespace ceo190K {
           // index; a field without one is written as a plain FieldURI.
           if (AL.fM(fieldIndex)) {
             urifield = updateField + "/t:FieldURI@FieldURI";
-            sb.B(urifield, fieldUri);
+            sb.Set(urifield, fieldUri);
           } else {
             urifield = updateField + "/t:IndexedFieldURI@FieldURI";
-            sb.B(urifield, fieldUri);
+            sb.Set(urifield, fieldUri);
             urifield = updateField + "/t:IndexedFieldURI@FieldIndex";
-            sb.B(urifield, fieldIndex);
+            sb.Set(urifield, fieldIndex);
           }
 
           urifield = updateField + "/" + updateTag;
@@ -177,15 +177,15 @@ namespace ceo190K {
           } else if (urifield.Contains("{rec_dur}")) {
             urifield = urifield.Replace("{rec_dur}", Q());
           }
-          sb.B(urifield, fieldValue);
+          sb.Set(urifield, fieldValue);
 
           // An index also becomes the Key attribute, on the marked element if there is one and on
           // the value element otherwise.
           if (!AL.fM(fieldIndex)) {
             if (!AL.fM(keyattr)) {
-              sb.B(keyattr + "@Key", fieldIndex);
+              sb.Set(keyattr + "@Key", fieldIndex);
             } else {
-              sb.B(urifield + "@Key", fieldIndex);
+              sb.Set(urifield + "@Key", fieldIndex);
             }
           }
         }
