@@ -8,25 +8,25 @@ using System.Web.Script.Serialization;
 
 namespace ceo190K {
 	/// <summary>
-	/// A JSON document as a tree (the OAuth utilities' JSON object): K reads it, W selects a path
-	/// ("/" the root, "/name" a member), B counts the selected node's members, S names one, Y is
-	/// the selected path, T its type (OBJECT, ARRAY, STRING, NUMBER, BOOLEAN, NULL), m its name and k
-	/// its value; G starts over.
+	/// A JSON document as a tree (the OAuth utilities' JSON object): Parse reads it, Select selects a path
+	/// ("/" the root, "/name" a member), MemberCount counts the selected node's members, MemberName names one,
+	/// SelectedPath is the selected path, NodeType its type (OBJECT, ARRAY, STRING, NUMBER, BOOLEAN, NULL),
+	/// NodeName its name and NodeValue its value; Reset starts over.
 	/// </summary>
 	internal class JsonTree {
 		private object root;
 		private object node;
 		private string path = "";
 
-		public void G() { root = node = null; path = ""; }
+		public void Reset() { root = node = null; path = ""; }
 		/// <summary>Whether to keep the text as it is, and a "Name=Value" setting: values are read as text either way.</summary>
 		public void M(bool value) { }
 		public void H(string setting) { }
-		public void K(string text) {
+		public void Parse(string text) {
 			root = node = new JavaScriptSerializer().DeserializeObject(text);
 			path = "";
 		}
-		public void W(string xpath) {
+		public void Select(string xpath) {
 			path = xpath == "/" ? "" : xpath.TrimEnd('/');
 			node = root;
 			foreach (string part in path.Split(new[] { '/' }, StringSplitOptions.RemoveEmptyEntries)) {
@@ -35,19 +35,19 @@ namespace ceo190K {
 				node = map != null && map.TryGetValue(part, out child) ? child : null;
 			}
 		}
-		public int B() {
+		public int MemberCount() {
 			IDictionary<string, object> map = node as IDictionary<string, object>;
 			return map == null ? 0 : map.Count;
 		}
-		public string Y() { return path; }
-		public string S(int index) {
+		public string SelectedPath() { return path; }
+		public string MemberName(int index) {
 			int i = 0;
 			foreach (string key in ((IDictionary<string, object>)node).Keys) {
 				if (i++ == index) return key;
 			}
 			return null;
 		}
-		public string T() {
+		public string NodeType() {
 			if (node == null) return "NULL";
 			if (node is IDictionary<string, object>) return "OBJECT";
 			if (node is object[]) return "ARRAY";
@@ -55,8 +55,8 @@ namespace ceo190K {
 			if (node is string) return "STRING";
 			return "NUMBER";
 		}
-		public string m() { return path.Substring(path.LastIndexOf('/') + 1); }
-		public string k() {
+		public string NodeName() { return path.Substring(path.LastIndexOf('/') + 1); }
+		public string NodeValue() {
 			if (node is string) return (string)node;
 			if (node is bool) return (bool)node ? "true" : "false";
 			if (node is IDictionary<string, object> || node is object[]) return new JavaScriptSerializer().Serialize(node);

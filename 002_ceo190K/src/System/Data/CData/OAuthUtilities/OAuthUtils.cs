@@ -657,22 +657,22 @@ namespace System.Data.CData.OAuthUtilities {
 			//JSON
 			if (strResp.StartsWith("{"))
 			{
-				JSObj.G();
+				JSObj.Reset();
 				JSObj.M(true);
 				JSObj.H("StringProcessingOptions=3");
-				JSObj.K(strResp);
-				JSObj.W("/");
-				for(int i = 0; i < JSObj.B(); i++)
+				JSObj.Parse(strResp);
+				JSObj.Select("/");
+				for(int i = 0; i < JSObj.MemberCount(); i++)
 				{
-					JSObj.W(JSObj.Y() + "/" + JSObj.S(i));
-					String Type = JSObj.T();
+					JSObj.Select(JSObj.SelectedPath() + "/" + JSObj.MemberName(i));
+					String Type = JSObj.NodeType();
 					//skip nulls
 					if(!AL.tS(Type, "NULL")) {
-						String Key = JSObj.m();
-						String Value = JSObj.k();
+						String Key = JSObj.NodeName();
+						String Value = JSObj.NodeValue();
 						m_Hashtable.Add(new OAuthParameter(Key,Value, false));
 					}
-					JSObj.W("/");
+					JSObj.Select("/");
 				}
 
 			//XML
