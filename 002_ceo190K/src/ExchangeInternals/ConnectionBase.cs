@@ -102,7 +102,7 @@ namespace ceo190K {
 				Open();
 			}
 			string table = restrictions != null && restrictions.Length > 2 ? restrictions[2] : null;
-			if (AL.tS(collection, "Tables")) {
+			if (AL.EqualsIgnoreCase(collection, "Tables")) {
 				DataTable result = new DataTable("Tables");
 				result.Columns.Add("TABLE_CATALOG");
 				result.Columns.Add("TABLE_SCHEMA");
@@ -113,7 +113,7 @@ namespace ceo190K {
 				}
 				return result;
 			}
-			if (AL.tS(collection, "Columns")) {
+			if (AL.EqualsIgnoreCase(collection, "Columns")) {
 				DataTable result = new DataTable("Columns");
 				result.Columns.Add("TABLE_CATALOG");
 				result.Columns.Add("TABLE_SCHEMA");
@@ -126,14 +126,14 @@ namespace ceo190K {
 				string column = restrictions != null && restrictions.Length > 3 ? restrictions[3] : null;
 				foreach (TableInfo info in w.GetTables(null, null, table)) {
 					foreach (ColumnInfo c in w.GetColumns(null, null, info.GetTableName())) {
-						if (AL.fM(column) || AL.tS(column, c.GetColumnName())) {
+						if (AL.fM(column) || AL.EqualsIgnoreCase(column, c.GetColumnName())) {
 							result.Rows.Add(info.GetCatalogName(), info.GetSchemaName(), info.GetTableName(), c.GetColumnName(), c.GetOrdinal(), c.GetDataTypeName(), c.GetIsNullable(), c.GetIsReadonly());
 						}
 					}
 				}
 				return result;
 			}
-			if (AL.tS(collection, SchemaCollections.k)) {
+			if (AL.EqualsIgnoreCase(collection, SchemaCollections.k)) {
 				DataTable result = new DataTable(SchemaCollections.k);
 				result.Columns.Add("CollectionName");
 				result.Columns.Add("NumberOfRestrictions", typeof(int));

@@ -39,7 +39,7 @@ namespace ceo190K {
 
 		/// <summary>Whether the connection reads Microsoft Graph (Schema=MSGraph), whose statements run the OUTLOOKADOOPS procedures.</summary>
 		private bool Graph {
-			get { return AL.tS(connection.GetConnectionProperty("schema"), "msgraph"); }
+			get { return AL.EqualsIgnoreCase(connection.GetConnectionProperty("schema"), "msgraph"); }
 		}
 
 		/// <summary>Whether SupportEnhancedSQL is on, so that the in-memory rest of a query (EnhancedDataAccess) applies what the request leaves out.</summary>
@@ -280,7 +280,7 @@ namespace ceo190K {
 		public override IResultSet ExecuteQuery(SQLQuery query, QueryParameterCollection parameters, int behavior) {
 			SqlParser parser = query.GetQuery();
 			SqlStatement statement = parser.IsStoredProcedure() ? null : parser.GetStatement();
-			bool ews = statement != null && statement.GetTableName() != null && !statement.GetTableName().StartsWith("sys_", StringComparison.OrdinalIgnoreCase) && !AL.tS(connection.GetConnectionProperty("schema"), "msgraph");
+			bool ews = statement != null && statement.GetTableName() != null && !statement.GetTableName().StartsWith("sys_", StringComparison.OrdinalIgnoreCase) && !AL.EqualsIgnoreCase(connection.GetConnectionProperty("schema"), "msgraph");
 			if (SqlMemoryQuery.IsEnhanced(query) || (ews && statement is SqlSelectStatement && statement.GetCriteria() != null)) {
 				return new SqlMemoryQuery(next, true, false).ExecuteQuery(query, parameters, behavior);
 			}

@@ -315,7 +315,7 @@ namespace ceo190K {
 
 		/// <summary>Whether the connection reads Microsoft Graph (Schema=MSGraph): its tables, views and columns are what the Graph procedures list.</summary>
 		internal bool Graph {
-			get { return AL.tS(GetConnectionProperty("schema"), "msgraph"); }
+			get { return AL.EqualsIgnoreCase(GetConnectionProperty("schema"), "msgraph"); }
 		}
 
 		private TableInfo[] graphTables;

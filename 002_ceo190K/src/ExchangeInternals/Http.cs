@@ -238,7 +238,7 @@ namespace ceo190K {
 			string method = settings.method;
 			byte[] payload = null;
 			string contentType = settings.contentType;
-			if (body != null && (body.Length > 0 || !AL.tS(settings.method, "GET"))) {
+			if (body != null && (body.Length > 0 || !AL.EqualsIgnoreCase(settings.method, "GET"))) {
 				payload = Encoding.UTF8.GetBytes(body);
 			}
 			else if (form.Count > 0) {
@@ -307,7 +307,7 @@ namespace ceo190K {
 		private void Record(string method, byte[] payload, string response) {
 			string value;
 			string logfile = settings.settings.nX("logfile");
-			if (!AL.fM(logfile) && settings.config.TryGetValue("TransferredRequest", out value) && AL.tS(value, "On")) {
+			if (!AL.fM(logfile) && settings.config.TryGetValue("TransferredRequest", out value) && AL.EqualsIgnoreCase(value, "On")) {
 				File.AppendAllText(logfile, method + " " + settings.url + Environment.NewLine
 					+ (payload == null ? "" : Encoding.UTF8.GetString(payload) + Environment.NewLine)
 					+ statusCode + " " + responseContentType + Environment.NewLine + response + Environment.NewLine);

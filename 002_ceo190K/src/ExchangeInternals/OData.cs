@@ -88,7 +88,7 @@ namespace ceo190K {
 		public static string K(string first, string second) {
 			string[] widest = { "Edm.Double", "Edm.Decimal", "Edm.Int64", "Edm.Int32", "Edm.Int16", "Edm.SByte", "Edm.Byte" };
 			foreach (string type in widest) {
-				if (AL.tS(first, type) || AL.tS(second, type)) {
+				if (AL.EqualsIgnoreCase(first, type) || AL.EqualsIgnoreCase(second, type)) {
 					return type;
 				}
 			}
@@ -207,7 +207,7 @@ namespace ceo190K {
 			List<ODataColumn> list = new List<ODataColumn>();
 			foreach (object key in properties.Keys) {
 				ODataColumn property = properties.Get((string)key);
-				if (!(AL.tS(requestType, "update") && property.IsKey)) {
+				if (!(AL.EqualsIgnoreCase(requestType, "update") && property.IsKey)) {
 					list.Add(property);
 				}
 			}

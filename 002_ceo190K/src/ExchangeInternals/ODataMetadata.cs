@@ -192,7 +192,7 @@ namespace ceo190K {
 
 	internal static class GraphSignIn {
 		public static bool r(IDataConnection connection) {
-			return AL.tS(connection.GetConnectionProperty("OAuthGrantType"), "CLIENT") || AL.tS(connection.GetConnectionProperty("AuthScheme"), "AzureServicePrincipal");
+			return AL.EqualsIgnoreCase(connection.GetConnectionProperty("OAuthGrantType"), "CLIENT") || AL.EqualsIgnoreCase(connection.GetConnectionProperty("AuthScheme"), "AzureServicePrincipal");
 		}
 	}
 

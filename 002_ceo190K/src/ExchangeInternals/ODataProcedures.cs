@@ -41,7 +41,7 @@ namespace ceo190K {
 
 		public virtual void Ut(OperationItem row) {
 			string dataFormat = ddd.GetConnectionProperty("DataFormat");
-			if (AL.fM(contentType) && !AL.fM(row.nX("contenttype")) && (AL.fM(dataFormat) || AL.tS(dataFormat, "AUTO"))) {
+			if (AL.fM(contentType) && !AL.fM(row.nX("contenttype")) && (AL.fM(dataFormat) || AL.EqualsIgnoreCase(dataFormat, "AUTO"))) {
 				contentType = row.nX("contenttype");
 			}
 			string kind = row.nX("kind");

@@ -205,7 +205,7 @@ namespace ceo190K {
 			if (AL.fM(content)) {
 				return values;
 			}
-			if (AL.tS(format, "JSON") || content.TrimStart().StartsWith("{")) {
+			if (AL.EqualsIgnoreCase(format, "JSON") || content.TrimStart().StartsWith("{")) {
 				try {
 					Walk(new JavaScriptSerializer().DeserializeObject(content), "/json", values);
 				} catch (ArgumentException) {
@@ -305,7 +305,7 @@ namespace ceo190K {
 			if (uri.Query.Length > 1) {
 				pairs.AddRange(uri.Query.Substring(1).Split('&'));
 			}
-			if (AL.tS(oauth.contentType, "application/x-www-form-urlencoded") && !AL.fM(oauth.body)) {
+			if (AL.EqualsIgnoreCase(oauth.contentType, "application/x-www-form-urlencoded") && !AL.fM(oauth.body)) {
 				pairs.AddRange(oauth.body.Split('&'));
 			}
 			List<string> all = new List<string>();

@@ -130,8 +130,8 @@ namespace ceo190K {
 		}
 
 		private static bool Transformations(string value) {
-			if (AL.tS(value, "All")) return true;
-			if (AL.tS(value, "Off")) return false;
+			if (AL.EqualsIgnoreCase(value, "All")) return true;
+			if (AL.EqualsIgnoreCase(value, "Off")) return false;
 			return value.ToLower().Contains("aggregate");
 		}
 	}

@@ -71,7 +71,7 @@ namespace ceo190K {
 			double number;
 			return double.TryParse(value, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, out number) ? number : defaultValue;
 		}
-		public static bool tS(string a, string b) {
+		public static bool EqualsIgnoreCase(string a, string b) {
 			return string.Equals(a, b, StringComparison.OrdinalIgnoreCase);
 		}
 		public static string tN(string value, string defaultValue) {
@@ -82,10 +82,10 @@ namespace ceo190K {
 				return defaultValue;
 			}
 			value = value.Trim();
-			if (tS(value, "true") || tS(value, "yes") || tS(value, "on") || value == "1") {
+			if (EqualsIgnoreCase(value, "true") || EqualsIgnoreCase(value, "yes") || EqualsIgnoreCase(value, "on") || value == "1") {
 				return true;
 			}
-			if (tS(value, "false") || tS(value, "no") || tS(value, "off") || value == "0") {
+			if (EqualsIgnoreCase(value, "false") || EqualsIgnoreCase(value, "no") || EqualsIgnoreCase(value, "off") || value == "0") {
 				return false;
 			}
 			return defaultValue;

@@ -241,7 +241,7 @@ namespace ceo190K {
 			string timeZoneHeader = "";
 			// For the Calendar folder, a time zone context is added using the local machine's
 			// standard zone name, so that item times are read in that zone.
-			flag = !AL.tS( folderName, "Calendar" );
+			flag = !AL.EqualsIgnoreCase( folderName, "Calendar" );
 			if ( !flag ) {
 				string timeZoneName = System.TimeZone.CurrentTimeZone.StandardName;
 				timeZoneHeader = string.Concat(
@@ -252,7 +252,7 @@ namespace ceo190K {
 			}
 			// Calendar and Tasks folders get an extra preparation step through D before the item
 			// XML is built.
-			flag = !AL.tS( folderName, "Calendar" ) && !AL.tS( folderName, "Tasks" );
+			flag = !AL.EqualsIgnoreCase( folderName, "Calendar" ) && !AL.EqualsIgnoreCase( folderName, "Tasks" );
 			if ( !flag ) {
 				D( O, folderName );
 			}

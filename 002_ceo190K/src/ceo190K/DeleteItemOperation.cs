@@ -101,9 +101,9 @@ namespace ceo190K {
             // The value is spelled "Occurence" with one r, and it goes into the request exactly as
             // written here.
             string taskOccurrences = " AffectedTaskOccurrences=\"SpecifiedOccurenceOnly\"";
-            if (AL.tS(folderName, "calendar")) {
+            if (AL.EqualsIgnoreCase(folderName, "calendar")) {
                 attributes += cancellations;
-            } else if (AL.tS(folderName, "tasks")) {
+            } else if (AL.EqualsIgnoreCase(folderName, "tasks")) {
                 attributes += taskOccurrences;
             }
             return attributes;

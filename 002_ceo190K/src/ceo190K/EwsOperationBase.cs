@@ -24,7 +24,7 @@ namespace ceo190K
         {
             OperationItem webDataBaseProperties = O.qa();
             this.m = new HttpRequestSettings(webDataBaseProperties);
-            if (AL.tS(webDataBaseProperties.nX("AuthScheme"), "OAuth") && !AL.fM(webDataBaseProperties.nX("token")))
+            if (AL.EqualsIgnoreCase(webDataBaseProperties.nX("AuthScheme"), "OAuth") && !AL.fM(webDataBaseProperties.nX("token")))
             {
                 this.m.xS("Bearer " + webDataBaseProperties.nX("token"));
             }
@@ -233,7 +233,7 @@ namespace ceo190K
             {
                 return "/Folders/Folder";
             }
-            else if (AL.tS(type, "Calendar_ModifiedOccurrences"))
+            else if (AL.EqualsIgnoreCase(type, "Calendar_ModifiedOccurrences"))
             {
                 return "/Items/CalendarItem/ModifiedOccurrences/Occurrence";
             }
@@ -255,11 +255,11 @@ namespace ceo190K
             {
                 for (int i = 0; i < updateProperties.ni("fieldname"); i++)
                 {
-                    if (AL.tS(updateProperties.Un("fieldname", i), "Recurrence_Type"))
+                    if (AL.EqualsIgnoreCase(updateProperties.Un("fieldname", i), "Recurrence_Type"))
                     {
                         this.D(updateProperties.Un("fieldvalue", i));
                     }
-                    else if (AL.tS(updateProperties.Un("fieldname", i), "Recurrence_Duration"))
+                    else if (AL.EqualsIgnoreCase(updateProperties.Un("fieldname", i), "Recurrence_Duration"))
                     {
                         this.V(updateProperties.Un("fieldvalue", i));
                     }

@@ -20,7 +20,7 @@ namespace ceo190K
                 Sql.IDataAccess dt = new HA(connection, sq);
                 Sql.IDataAccess ignsa = new EnhancedDataAccess(connection, dt);
                 Sql.IDataAccess svc = ignsa;
-                if (AL.tS(connection.GetConnectionProperty("schema"), "msgraph"))
+                if (AL.EqualsIgnoreCase(connection.GetConnectionProperty("schema"), "msgraph"))
                 {
                     svc = new GraphDependencyFilterDataAccess(connection, ignsa);
                 }
@@ -30,7 +30,7 @@ namespace ceo190K
             Sql.IDataAccess qpE = new ProcedureDataAccess(connection, null);
             Sql.IDataAccess sqE = new OP(connection, qpE);
             Sql.IDataAccess faE = sqE;
-            if (AL.tS(connection.GetConnectionProperty("schema"), "msgraph"))
+            if (AL.EqualsIgnoreCase(connection.GetConnectionProperty("schema"), "msgraph"))
             {
                 Sql.IDataAccess dt = new HA(connection, sqE);
                 faE = dt;

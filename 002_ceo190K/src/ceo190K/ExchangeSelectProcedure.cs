@@ -54,9 +54,9 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     
     //we need the body type
     string bodytype=null;
-    if(AL.tS(y.GetConnectionProperty("BodyType"),"html")){bodytype="HTML";}
-    else if(AL.tS(y.GetConnectionProperty("BodyType"),"text")){bodytype="Text";}
-    else if(AL.tS(y.GetConnectionProperty("BodyType"),"best")){bodytype="Best";}
+    if(AL.EqualsIgnoreCase(y.GetConnectionProperty("BodyType"),"html")){bodytype="HTML";}
+    else if(AL.EqualsIgnoreCase(y.GetConnectionProperty("BodyType"),"text")){bodytype="Text";}
+    else if(AL.EqualsIgnoreCase(y.GetConnectionProperty("BodyType"),"best")){bodytype="Best";}
     
     r.yh("bodytype",bodytype); 
         
@@ -115,7 +115,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     
     //if the operation is still empty, doing a getItem is pointless as you do not communicate the folder
     if(operation.Length==0){
-      operation=AL.tS(base.c,"Folders")?findFolderOperation:findItemOperation;
+      operation=AL.EqualsIgnoreCase(base.c,"Folders")?findFolderOperation:findItemOperation;
     }
 
     //cache the parent folder id to ensure that folders match filters
@@ -171,7 +171,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 			  // copy.
 			  string[] rec_types=AL.mA(recurrenceTypes,",");//we do this seperately because the rec type is determined from a set of column names, and can grow and shrink
 			  foreach(string recType in rec_types){
-		      if(AL.tS(val_column,"Recurrence_Interval")){
+		      if(AL.EqualsIgnoreCase(val_column,"Recurrence_Interval")){
             r.yh("fieldname#",recType+"_"+val_column);
 					}else{
             r.yh("fieldname#",val_column);
@@ -187,7 +187,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 			}else if(val_xpath.IndexOf("{rec_dur}")>-1){//special case that returns multiple columns for one recType has been passed
 			  string[] rec_durs=AL.mA(recurrenceDurations,",");//we do this seperately because the rec type is determined from a set of column names, and can grow and shrink
 			  foreach(string recDur in rec_durs){
-		      if(AL.tS(val_column,"Recurrence_StartDate")){
+		      if(AL.EqualsIgnoreCase(val_column,"Recurrence_StartDate")){
             r.yh("fieldname#",recDur+"_"+val_column);
 					}else{
             r.yh("fieldname#",val_column);
@@ -428,7 +428,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
           context.Ul("rows@next",totalItemsInView+"|"+rowIndex+"|"+includesLastItemInRange+"|"+(page+1));//ensure the operation is present, and the next item is to search another folder
         }
 
-        if(AL.tS(base.c,"Calendar_ModifiedOccurrences")){
+        if(AL.EqualsIgnoreCase(base.c,"Calendar_ModifiedOccurrences")){
           context.Ul("itemid",context.nU("ItemId"));//ensure the itemId is persisted
         }
         context.qP();//publish current result

@@ -58,7 +58,7 @@ namespace ceo190K
          ItemId = getIds(Id);
 
          //check if table is calendar_optionalattendees OR calendar_requiredattendees
-         notCalendarErrorr = AL.tS(O.nU("tablename"), "calendar_optionalattendees") || AL.tS(O.nU("tablename"), "calendar_requiredattendees");
+         notCalendarErrorr = AL.EqualsIgnoreCase(O.nU("tablename"), "calendar_optionalattendees") || AL.EqualsIgnoreCase(O.nU("tablename"), "calendar_requiredattendees");
          // For ordinary tables the extra properties come from Q and are wrapped in an
          // AdditionalProperties element only when Q returns something, so an empty result leaves
          // the shape without that element.
@@ -175,7 +175,7 @@ namespace ceo190K
                return;
 
             }
-            if (AL.tS(foldername, "Calendar") || AL.tS(foldername, "Tasks"))
+            if (AL.EqualsIgnoreCase(foldername, "Calendar") || AL.EqualsIgnoreCase(foldername, "Tasks"))
             {
                p(O, foldername, fullResponse);
             }

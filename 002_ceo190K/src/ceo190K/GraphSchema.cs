@@ -124,7 +124,7 @@ namespace ceo190K {
       }
     }
     public string V(string tableName) {
-      if (AL.tS(tableName, "EventInstances") && s.ContainsKey("eventid")) {
+      if (AL.EqualsIgnoreCase(tableName, "EventInstances") && s.ContainsKey("eventid")) {
         return s.Get("eventid");
       }
 
@@ -136,7 +136,7 @@ namespace ceo190K {
     }
     public string D(string tableName) {
       TextBuilder mirorelEntity = new TextBuilder();
-      if (AL.tS(tableName, "EventInstances")) {
+      if (AL.EqualsIgnoreCase(tableName, "EventInstances")) {
         mirorelEntity.Append("StartDateTime=");
         mirorelEntity.Append(ServiceDateTime.p(s.Get("start_datetime"), false, true).yj(""));
         mirorelEntity.Append("&EndDateTime=");
@@ -192,7 +192,7 @@ namespace ceo190K {
         } else if (AL.fM(userId) == false) {
           result += "users/" + userId + "/";
         }
-      } else if (!noCurrentUser && !AL.tS(dju, "users") && !AL.tS(dju, "groups")) {
+      } else if (!noCurrentUser && !AL.EqualsIgnoreCase(dju, "users") && !AL.EqualsIgnoreCase(dju, "groups")) {
         result += "me/";
       }
       return result;
@@ -238,7 +238,7 @@ namespace ceo190K {
       if (AL.fM(entityId) == false) {
         string sr;
         hrefType = "id";
-        if (AL.tS(dju, "EventInstances")) {
+        if (AL.EqualsIgnoreCase(dju, "EventInstances")) {
           if (s.ContainsKey("start_datetime") == false) {
             throw GraphResources.K("500", "Column {0} is required", "Start_DateTime");
           }
@@ -482,7 +482,7 @@ namespace ceo190K {
       if (theColumn == null) {
         theResult = false;
       } else {
-        theResult = (theColumn.T() == null) || AL.tS(theColumn.T().GetAlias(), alias);
+        theResult = (theColumn.T() == null) || AL.EqualsIgnoreCase(theColumn.T().GetAlias(), alias);
       }
       return theResult;
     }
@@ -549,7 +549,7 @@ namespace ceo190K {
       bool gv = queryStatement.GetCriteria() == null || !dke.ContainsKey(column.GetColumnName().ToLower());
 
       for (int index = 0; index < directTables.Length; index++) {
-        if (AL.tS(queryStatement.GetTableName(), directTables[index])) {
+        if (AL.EqualsIgnoreCase(queryStatement.GetTableName(), directTables[index])) {
           return gv;
         }
       }
@@ -618,7 +618,7 @@ namespace ceo190K {
       bool result = true;
 
       if (column is SqlFormulaColumn &&
-          AL.tS(column.GetColumnName(), "count")) {
+          AL.EqualsIgnoreCase(column.GetColumnName(), "count")) {
         result = false;
       } else {
         result = base.Ub(column);
@@ -628,14 +628,14 @@ namespace ceo190K {
     }
 
     protected internal override bool Uh(EvdeFen.Sql.SqlExpression expression) {
-      if (AL.tS(p.GetName(), "EventInstances")) {
+      if (AL.EqualsIgnoreCase(p.GetName(), "EventInstances")) {
         return false;
       }
 
       return base.Uh(expression);
     }
     protected internal override bool Un(EvdeFen.Sql.SqlOrderSpec orderSpec) {
-      if (AL.tS(p.GetName(), "EventInstances")) {
+      if (AL.EqualsIgnoreCase(p.GetName(), "EventInstances")) {
         return false;
       }
 
@@ -796,9 +796,9 @@ namespace ceo190K {
         throw GraphResources.K("500", "Column {0} is required", "EventId");
       }
 
-      if (AL.tS(responseType, "Accept")) {
+      if (AL.EqualsIgnoreCase(responseType, "Accept")) {
         responseType = "accept";
-      } else if (AL.tS(responseType, "Decline")) {
+      } else if (AL.EqualsIgnoreCase(responseType, "Decline")) {
         responseType = "decline";
       } else {
         throw GraphResources.K("500", "This response type is not valid: '{0}'. Allowed responses are: Accept, Decline.", responseType);

@@ -47,7 +47,7 @@ namespace ceo190K {
 						throw new WrappedOperationException("Mismatch between the paramname and paramvalue parameters.");
 					}
 
-					bool formData = AL.tS(context.nU("formencoding"), "FORMDATA");
+					bool formData = AL.EqualsIgnoreCase(context.nU("formencoding"), "FORMDATA");
 					check = !formData;
 					if (!check) {
 						request.xe("MULTIPARTFORMDATA");

@@ -89,7 +89,7 @@ namespace ceo190K {
 			/// </summary>
 			public bool NameEquals(ExtraColumn other)
 			{
-				bool equal = AL.tS(Name, other.Name);
+				bool equal = AL.EqualsIgnoreCase(Name, other.Name);
 				if (equal)
 				{
 					return true;
@@ -140,77 +140,77 @@ namespace ceo190K {
 		{
 			TableColumns metadata;
 
-			bool condition = AL.tS("sys_catalogs", table);
+			bool condition = AL.EqualsIgnoreCase("sys_catalogs", table);
 			if (condition)
 			{
 				metadata = this.GetCatalogsMetadata();
 			}
 			else
 			{
-				condition = AL.tS("sys_schemas", table);
+				condition = AL.EqualsIgnoreCase("sys_schemas", table);
 				if (condition)
 				{
 					metadata = this.GetSchemasMetadata();
 				}
 				else
 				{
-					condition = AL.tS("sys_tables", table);
+					condition = AL.EqualsIgnoreCase("sys_tables", table);
 					if (condition)
 					{
 						metadata = this.GetTablesMetadata();
 					}
 					else
 					{
-						condition = AL.tS("sys_views", table);
+						condition = AL.EqualsIgnoreCase("sys_views", table);
 						if (condition)
 						{
 							metadata = this.GetViewsMetadata();
 						}
 						else
 						{
-							condition = AL.tS("sys_tablesviews", table);
+							condition = AL.EqualsIgnoreCase("sys_tablesviews", table);
 							if (condition)
 							{
 								metadata = this.GetTablesViewsMetadata();
 							}
 							else
 							{
-								condition = AL.tS("sys_tablecolumns", table);
+								condition = AL.EqualsIgnoreCase("sys_tablecolumns", table);
 								if (condition)
 								{
 									metadata = this.GetTableColumnsMetadata();
 								}
 								else
 								{
-									condition = AL.tS("sys_viewcolumns", table);
+									condition = AL.EqualsIgnoreCase("sys_viewcolumns", table);
 									if (condition)
 									{
 										metadata = this.GetViewColumnsMetadata();
 									}
 									else
 									{
-										condition = AL.tS("sys_procedures", table);
+										condition = AL.EqualsIgnoreCase("sys_procedures", table);
 										if (condition)
 										{
 											metadata = this.GetProceduresMetadata();
 										}
 										else
 										{
-											condition = AL.tS("sys_procedureparameters", table);
+											condition = AL.EqualsIgnoreCase("sys_procedureparameters", table);
 											if (condition)
 											{
 												metadata = this.GetProcedureParametersMetadata();
 											}
 											else
 											{
-												condition = AL.tS("sys_keycolumns", table);
+												condition = AL.EqualsIgnoreCase("sys_keycolumns", table);
 												if (condition)
 												{
 													metadata = this.GetKeyColumnsMetadata();
 												}
 												else
 												{
-													condition = AL.tS("sys_foreignkeys", table);
+													condition = AL.EqualsIgnoreCase("sys_foreignkeys", table);
 													if (condition)
 													{
 														metadata = this.GetForeignKeysMetadata();
@@ -219,56 +219,56 @@ namespace ceo190K {
 													{
 														// Both table names are accepted and share the same
 														// column layout.
-														condition = AL.tS("sys_connection_props", table) || AL.tS("sys_connection_properties", table);
+														condition = AL.EqualsIgnoreCase("sys_connection_props", table) || AL.EqualsIgnoreCase("sys_connection_properties", table);
 														if (condition)
 														{
 															metadata = this.GetConnectionPropsMetadata();
 														}
 														else
 														{
-															condition = AL.tS("sys_sqlinfo", table);
+															condition = AL.EqualsIgnoreCase("sys_sqlinfo", table);
 															if (condition)
 															{
 																metadata = this.GetSqlInfoMetadata();
 															}
 															else
 															{
-																condition = AL.tS("sys_querystats", table);
+																condition = AL.EqualsIgnoreCase("sys_querystats", table);
 																if (condition)
 																{
 																	metadata = this.GetQueryStatsMetadata();
 																}
 																else
 																{
-																	condition = AL.tS("sys_syncstatus", table);
+																	condition = AL.EqualsIgnoreCase("sys_syncstatus", table);
 																	if (condition)
 																	{
 																		metadata = this.GetSyncStatusMetadata();
 																	}
 																	else
 																	{
-																		condition = AL.tS("sys_identity", table);
+																		condition = AL.EqualsIgnoreCase("sys_identity", table);
 																		if (condition)
 																		{
 																			metadata = this.GetIdentityMetadata();
 																		}
 																		else
 																		{
-																			condition = AL.tS("sys_indexes", table);
+																			condition = AL.EqualsIgnoreCase("sys_indexes", table);
 																			if (condition)
 																			{
 																				metadata = this.GetIndexesMetadata();
 																			}
 																			else
 																			{
-																				condition = AL.tS("sys_options", table);
+																				condition = AL.EqualsIgnoreCase("sys_options", table);
 																				if (condition)
 																				{
 																					metadata = this.GetOptionsMetadata();
 																				}
 																				else
 																				{
-																					condition = AL.tS("sys_information", table);
+																					condition = AL.EqualsIgnoreCase("sys_information", table);
 																					if (condition)
 																					{
 																						metadata = this.GetInformationMetadata();
@@ -388,21 +388,21 @@ namespace ceo190K {
 			condition = select.GetCriteria() != null && (criteriaValue == null || criteriaValue.Equals(false));
 			if (!condition)
 			{
-				condition = AL.tS("sys_catalogs", select.GetTableName());
+				condition = AL.EqualsIgnoreCase("sys_catalogs", select.GetTableName());
 				if (condition)
 				{
 					rows = this.GetCatalogRows(customCatalogs);
 				}
 				else
 				{
-					condition = AL.tS("sys_schemas", select.GetTableName());
+					condition = AL.EqualsIgnoreCase("sys_schemas", select.GetTableName());
 					if (condition)
 					{
 						rows = this.GetSchemaRows(catalogName);
 					}
 					else
 					{
-						condition = AL.tS("sys_tables", select.GetTableName());
+						condition = AL.EqualsIgnoreCase("sys_tables", select.GetTableName());
 						if (condition)
 						{
 							string[] tableTypes = this.GetCriteriaValues(select, "TableType", parameters);
@@ -410,21 +410,21 @@ namespace ceo190K {
 						}
 						else
 						{
-							condition = AL.tS("sys_views", select.GetTableName());
+							condition = AL.EqualsIgnoreCase("sys_views", select.GetTableName());
 							if (condition)
 							{
 								rows = this.GetViewRows(catalogName, schemaName, tableName, customViews);
 							}
 							else
 							{
-								condition = AL.tS("sys_tablesviews", select.GetTableName());
+								condition = AL.EqualsIgnoreCase("sys_tablesviews", select.GetTableName());
 								if (condition)
 								{
 									rows = this.GetTablesViewsRows(catalogName, schemaName, tableName);
 								}
 								else
 								{
-									condition = AL.tS("sys_tablecolumns", select.GetTableName());
+									condition = AL.EqualsIgnoreCase("sys_tablecolumns", select.GetTableName());
 									if (condition)
 									{
 										string isKeyValue = this.GetCriteriaValue(select, "IsKey", parameters);
@@ -436,7 +436,7 @@ namespace ceo190K {
 									}
 									else
 									{
-										condition = AL.tS("sys_viewcolumns", select.GetTableName());
+										condition = AL.EqualsIgnoreCase("sys_viewcolumns", select.GetTableName());
 										if (condition)
 										{
 											string isKeyValue = this.GetCriteriaValue(select, "IsKey", parameters);
@@ -445,14 +445,14 @@ namespace ceo190K {
 										}
 										else
 										{
-											condition = AL.tS("sys_indexes", select.GetTableName());
+											condition = AL.EqualsIgnoreCase("sys_indexes", select.GetTableName());
 											if (condition)
 											{
 												rows = this.GetIndexRows(catalogName, schemaName, tableName);
 											}
 											else
 											{
-												condition = AL.tS("sys_procedures", select.GetTableName());
+												condition = AL.EqualsIgnoreCase("sys_procedures", select.GetTableName());
 												if (condition)
 												{
 													catalogName = this.GetCriteriaValue(select, "CatalogName", parameters);
@@ -465,7 +465,7 @@ namespace ceo190K {
 												}
 												else
 												{
-													condition = AL.tS("sys_procedureparameters", select.GetTableName());
+													condition = AL.EqualsIgnoreCase("sys_procedureparameters", select.GetTableName());
 													if (condition)
 													{
 														catalogName = this.GetCriteriaValue(select, "CatalogName", parameters);
@@ -478,7 +478,7 @@ namespace ceo190K {
 													}
 													else
 													{
-														condition = AL.tS("sys_keycolumns", select.GetTableName());
+														condition = AL.EqualsIgnoreCase("sys_keycolumns", select.GetTableName());
 														if (condition)
 														{
 															string isForeignKeyValue = this.GetCriteriaValue(select, "IsForeignKey", parameters);
@@ -507,7 +507,7 @@ namespace ceo190K {
 														}
 														else
 														{
-															condition = AL.tS("sys_foreignkeys", select.GetTableName());
+															condition = AL.EqualsIgnoreCase("sys_foreignkeys", select.GetTableName());
 															if (condition)
 															{
 																// 5 lists imported foreign keys. Only the exact
@@ -515,7 +515,7 @@ namespace ceo190K {
 																// switches to 6, which lists exported ones.
 																int keyType = 5;
 																string foreignKeyType = this.GetCriteriaValue(select, "ForeignKeyType", parameters);
-																condition = AL.tS("FOREIGNKEY_TYPE_EXPORT", foreignKeyType);
+																condition = AL.EqualsIgnoreCase("FOREIGNKEY_TYPE_EXPORT", foreignKeyType);
 																if (condition)
 																{
 																	keyType = 6;
@@ -524,7 +524,7 @@ namespace ceo190K {
 															}
 															else
 															{
-																condition = AL.tS("sys_connection_props", select.GetTableName()) || AL.tS("sys_connection_properties", select.GetTableName());
+																condition = AL.EqualsIgnoreCase("sys_connection_props", select.GetTableName()) || AL.EqualsIgnoreCase("sys_connection_properties", select.GetTableName());
 																if (condition)
 																{
 																	ConnectionPropertyRows properties = ProviderInfo.f();
@@ -588,14 +588,14 @@ namespace ceo190K {
 																}
 																else
 																{
-																	condition = AL.tS("sys_sqlinfo", select.GetTableName());
+																	condition = AL.EqualsIgnoreCase("sys_sqlinfo", select.GetTableName());
 																	if (condition)
 																	{
 																		rows = this.GetSqlInfoRows(select.GetCriteria(), this.dataConnection);
 																	}
 																	else
 																	{
-																		condition = AL.tS("sys_querystats", select.GetTableName());
+																		condition = AL.EqualsIgnoreCase("sys_querystats", select.GetTableName());
 																		if (condition)
 																		{
 																			string id = this.GetCriteriaValue(select, "Id", parameters);
@@ -604,7 +604,7 @@ namespace ceo190K {
 																		}
 																		else
 																		{
-																			condition = AL.tS("sys_syncstatus", select.GetTableName());
+																			condition = AL.EqualsIgnoreCase("sys_syncstatus", select.GetTableName());
 																			if (condition)
 																			{
 																				string syncQuery = this.GetCriteriaValue(select, "Query", parameters);
@@ -612,21 +612,21 @@ namespace ceo190K {
 																			}
 																			else
 																			{
-																				condition = AL.tS("sys_identity", select.GetTableName());
+																				condition = AL.EqualsIgnoreCase("sys_identity", select.GetTableName());
 																				if (condition)
 																				{
 																					rows = this.GetIdentityRows();
 																				}
 																				else
 																				{
-																					condition = AL.tS("sys_options", select.GetTableName());
+																					condition = AL.EqualsIgnoreCase("sys_options", select.GetTableName());
 																					if (condition)
 																					{
 																						rows = GetOptionRows(select.GetCriteria());
 																					}
 																					else
 																					{
-																						condition = AL.tS("sys_information", select.GetTableName());
+																						condition = AL.EqualsIgnoreCase("sys_information", select.GetTableName());
 																						if (condition)
 																						{
 																							rows = this.GetInformationRows();
@@ -1026,7 +1026,7 @@ namespace ceo190K {
 				// A TABLE row fills the customTables extras and leaves the customViews extras
 				// null. Any other type does the reverse, so every row keeps the same width.
 				values.Add(IsUpdateable(info, null));
-				bool isTable = AL.tS("TABLE", info.GetTableType());
+				bool isTable = AL.EqualsIgnoreCase("TABLE", info.GetTableType());
 				condition = customTables != null;
 				if (condition)
 				{
@@ -1167,7 +1167,7 @@ namespace ceo190K {
 				condition = column != null;
 				if (condition)
 				{
-					condition = !AL.tS(column, columns.f(i));
+					condition = !AL.EqualsIgnoreCase(column, columns.f(i));
 					if (condition)
 					{
 						continue;
@@ -2486,7 +2486,7 @@ namespace ceo190K {
 			{
 				tableType = table.GetTableType();
 			}
-			condition = AL.tS("VIEW", tableType);
+			condition = AL.EqualsIgnoreCase("VIEW", tableType);
 			bool defaultValue;
 			if (condition)
 			{

@@ -191,7 +191,7 @@ namespace ceo190K
          }
 
          // An empty result means no folder matched, which is reported as 404.
-         if (AL.tS(FolderID, ""))
+         if (AL.EqualsIgnoreCase(FolderID, ""))
          {
             throw new OperationException("404", "The folder specified, does not exist.");
          }

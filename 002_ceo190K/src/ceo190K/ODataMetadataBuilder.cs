@@ -42,7 +42,7 @@ namespace ceo190K {
             bool isNavigationTable = false;
             // For navigation tables the entityset and resource URL properties are not set before
             // Ud is called.
-            if (tableInfo != null && (AL.tS(tableInfo.GetExtraInfo("other:TableKind"), "navigation_set") || AL.tS(tableInfo.GetExtraInfo("other:TableKind"), "navigation_single"))) {
+            if (tableInfo != null && (AL.EqualsIgnoreCase(tableInfo.GetExtraInfo("other:TableKind"), "navigation_set") || AL.EqualsIgnoreCase(tableInfo.GetExtraInfo("other:TableKind"), "navigation_single"))) {
                 isNavigationTable = true;
                 connection.Ud(reader, w);
             } else {
@@ -76,7 +76,7 @@ namespace ceo190K {
 
                 foreach (TableInfo table in tables) {
                     // Only tables whose real name differs from their listed name are remapped.
-                    if (!AL.fM(table.GetExtraInfo("other:TableRealName")) && !AL.tS(table.GetExtraInfo("other:TableRealName"), table.GetTableName())) {
+                    if (!AL.fM(table.GetExtraInfo("other:TableRealName")) && !AL.EqualsIgnoreCase(table.GetExtraInfo("other:TableRealName"), table.GetTableName())) {
                         realTableNames.Put(table.GetExtraInfo("other:TableRealName"), table.GetTableName());
                     }
                 }
@@ -192,7 +192,7 @@ namespace ceo190K {
             foreach (EdmSchema root in metadata.U) {
                 EdmEntitySet link = null;
                 foreach (EdmEntitySet candidate in root.O) {
-                    if (AL.tS(candidate.K, table)) {
+                    if (AL.EqualsIgnoreCase(candidate.K, table)) {
                         link = candidate;
                         break;
                     }
@@ -794,7 +794,7 @@ namespace ceo190K {
             }
 
             // When Etag support is on, the Etag column is marked as usable in WHERE clauses.
-            if (ddb && AL.tS(column.A, "etag")) {
+            if (ddb && AL.EqualsIgnoreCase(column.A, "etag")) {
                 dcy.Ul("other:IsValidInWhere", "true");
             }
 
@@ -868,7 +868,7 @@ namespace ceo190K {
 
             // The collection flag is written unless it is exactly "false", which includes lists
             // such as "false,true".
-            if (!AL.tS(column.M, "false")) {
+            if (!AL.EqualsIgnoreCase(column.M, "false")) {
                 dcy.Ul("other:naviscollection", column.M);
             }
 

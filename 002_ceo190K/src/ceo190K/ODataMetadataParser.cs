@@ -326,13 +326,13 @@ namespace ceo190K {
                     return;
                 }
                 currentPath = currentPath + "/" + StripPrefix(qualifiedName);
-                if (AL.tS(currentPath, "/edmx")) {
+                if (AL.EqualsIgnoreCase(currentPath, "/edmx")) {
                     string version = B.B("Version");
                     if (!AL.fM(version) && version.Equals("4.0")) {
                         dga = 4d;
                         D(8, "Set detected ODataVersion based on $metadata to: " + dga);
                     }
-                } else if (AL.tS(currentPath, "/edmx/dataservices")) {
+                } else if (AL.EqualsIgnoreCase(currentPath, "/edmx/dataservices")) {
                     double dataServiceVersion = -1d;
                     double maxDataServiceVersion = -1d;
                     string versionText = B.B("DataServiceVersion");
@@ -495,9 +495,9 @@ namespace ceo190K {
                 } else if (currentPath.EndsWith("Association/ReferentialConstraint/Dependent/PropertyRef")) {
                     currentAssociation.Q.u = B.B("Name");
                 } else if (this.includeEntityTypes) {
-                    if (qualifiedName.Equals("PropertyRef") && AL.tS(currentPath, "/edmx/dataservices/schema/entitytype/key/propertyref")) {
+                    if (qualifiedName.Equals("PropertyRef") && AL.EqualsIgnoreCase(currentPath, "/edmx/dataservices/schema/entitytype/key/propertyref")) {
                         currentEntityType.h.Add(currentSchema.I + "." + B.B("Name"));
-                    } else if (qualifiedName.Equals("Property") && AL.tS(currentPath, "/edmx/dataservices/schema/entitytype/property")) {
+                    } else if (qualifiedName.Equals("Property") && AL.EqualsIgnoreCase(currentPath, "/edmx/dataservices/schema/entitytype/property")) {
                         EdmProperty column = new EdmProperty();
                         column.u = B.B("Name");
                         column.e = ODataLiterals.G(B.B("Type"));
@@ -530,8 +530,8 @@ namespace ceo190K {
                         ResolveComplexType(column, type);
                     } else if (qualifiedName.Equals("Annotation")) {
                         if (getAnnotations) {
-                            bool onProperty = AL.tS(currentPath, "/edmx/dataservices/schema/entitytype/property/annotation");
-                            bool onEntityType = AL.tS(currentPath, "/edmx/dataservices/schema/entitytype/annotation");
+                            bool onProperty = AL.EqualsIgnoreCase(currentPath, "/edmx/dataservices/schema/entitytype/property/annotation");
+                            bool onEntityType = AL.EqualsIgnoreCase(currentPath, "/edmx/dataservices/schema/entitytype/annotation");
                             if (onProperty || onEntityType) {
                                 EdmAnnotation annotation = new EdmAnnotation();
                                 for (int index = 0; index < B.S(); index++) {
@@ -602,7 +602,7 @@ namespace ceo190K {
                         enumType.i = currentSchema.I;
                         currentComplexType = enumType;
                         currentSchema.i.Put(enumType.i + "." + enumType.k, currentComplexType);
-                    } else if (qualifiedName.Equals("Property") && AL.tS(currentPath, "/edmx/dataservices/schema/complextype/property")) {
+                    } else if (qualifiedName.Equals("Property") && AL.EqualsIgnoreCase(currentPath, "/edmx/dataservices/schema/complextype/property")) {
                         EdmProperty column = new EdmProperty();
                         column.u = B.B("Name");
                         column.e = B.B("Type");
@@ -621,20 +621,20 @@ namespace ceo190K {
         public void i(string uri, string localName, string qualifiedName, bool isEmpty) {
             try {
                 qualifiedName = StripPrefix(qualifiedName);
-                if (getAnnotations && qualifiedName.Equals("EnumMember") && !AL.fM(currentText) && AL.tS(currentPath, "/edmx/dataservices/schema/entitytype/property/annotation/enummember")) {
+                if (getAnnotations && qualifiedName.Equals("EnumMember") && !AL.fM(currentText) && AL.EqualsIgnoreCase(currentPath, "/edmx/dataservices/schema/entitytype/property/annotation/enummember")) {
                     EdmAnnotation annotation = currentEntityType.K.W().E.W();
                     if (annotation.K == null) {
                         annotation.K = new ODataList<string>();
                     }
                     annotation.K.Add(currentText);
                 } else if (getAnnotations && qualifiedName.Equals("String") && !AL.fM(currentText)) {
-                    if (AL.tS(currentPath, "/edmx/dataservices/schema/entitytype/property/annotation/string")) {
+                    if (AL.EqualsIgnoreCase(currentPath, "/edmx/dataservices/schema/entitytype/property/annotation/string")) {
                         EdmProperty column = currentEntityType.K.W();
                         if (column.E == null) {
                             column.E = new ODataList<EdmAnnotation>();
                         }
                         column.E.W().x.Put("String", currentText);
-                    } else if (getAnnotations && AL.tS(currentPath, "/edmx/dataservices/schema/entitytype/annotation/string")) {
+                    } else if (getAnnotations && AL.EqualsIgnoreCase(currentPath, "/edmx/dataservices/schema/entitytype/annotation/string")) {
                         if (currentEntityType.l == null) {
                             currentEntityType.l = new ODataList<EdmAnnotation>();
                         }

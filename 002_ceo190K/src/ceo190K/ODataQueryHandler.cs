@@ -33,7 +33,7 @@ namespace ceo190K {
             else
                 w.yh("entityset", entitySet = ddt);
             ColumnInfo[] columns = QueryHelpers.X(h, parser.GetSelect().GetTable().GetCatalog(), parser.GetSelect().GetTable().GetSchema(), parser.GetSelect().GetTableName());
-            if (AL.tS(table.GetExtraInfo("other:TableKind"), "navigation_set") || AL.tS(table.GetExtraInfo("other:TableKind"), "navigation_single")) {
+            if (AL.EqualsIgnoreCase(table.GetExtraInfo("other:TableKind"), "navigation_set") || AL.EqualsIgnoreCase(table.GetExtraInfo("other:TableKind"), "navigation_single")) {
                 isNavigation = true;
                 dda = false;
             }
@@ -100,7 +100,7 @@ namespace ceo190K {
             String countMode = ddq.V();
             // A count-only request turns off select, order, top and skip. idUrl is blanked only
             // when it is non-empty, so a count is never sent to a single-entity URL.
-            if (AL.tS(countMode, "CountOnly")) {
+            if (AL.EqualsIgnoreCase(countMode, "CountOnly")) {
                 base.q = false;
                 ddu = false;
                 l = false;
@@ -269,7 +269,7 @@ namespace ceo190K {
                     w.yh("kind", table.GetExtraInfo("other:TableKind"));
                 } else {
                     if (AL.fM(w.nX("apply"))) {
-                        w.yh("kind", AL.tS(table.GetExtraInfo("other:TableKind"), "navigation_set") ? "EntitySet" : "Singleton");
+                        w.yh("kind", AL.EqualsIgnoreCase(table.GetExtraInfo("other:TableKind"), "navigation_set") ? "EntitySet" : "Singleton");
                         if (!parentIsSingle) {
                             if (!parentFiltered) {
                                 w.yh("expand", ddq.I());

@@ -267,7 +267,7 @@ namespace ceo190K
             bool hasOther = false;
             foreach (SqlColumn column in statement.GetColumns())
             {
-                if (column is SqlFormulaColumn && AL.tS(column.GetColumnName(), "count"))
+                if (column is SqlFormulaColumn && AL.EqualsIgnoreCase(column.GetColumnName(), "count"))
                 {
                     hasCount = true;
                 }
@@ -545,11 +545,11 @@ namespace ceo190K
         public static bool m(SqlFormulaColumn formula, string[] functions)
         {
             bool isAggregate = IsInList(GetAggregateName(formula, null), functions);
-            if (!isAggregate && AL.tS("count", formula.GetColumnName()) && formula.GetParameters().Size() == 1 && (formula.GetParameters().Get(0) is SqlFormulaColumn) && AL.tS("distinct", ((SqlFormulaColumn)formula.GetParameters().Get(0)).GetColumnName()))
+            if (!isAggregate && AL.EqualsIgnoreCase("count", formula.GetColumnName()) && formula.GetParameters().Size() == 1 && (formula.GetParameters().Get(0) is SqlFormulaColumn) && AL.EqualsIgnoreCase("distinct", ((SqlFormulaColumn)formula.GetParameters().Get(0)).GetColumnName()))
             {
                 foreach (string function in functions)
                 {
-                    if (AL.tS(function, "countdistinct"))
+                    if (AL.EqualsIgnoreCase(function, "countdistinct"))
                     {
                         isAggregate = true;
                         break;
@@ -565,7 +565,7 @@ namespace ceo190K
             bool found = false;
             foreach (string item in list)
             {
-                if (AL.tS(name, item))
+                if (AL.EqualsIgnoreCase(name, item))
                 {
                     found = true;
                     break;
@@ -694,7 +694,7 @@ namespace ceo190K
                 if (!AL.tH(info.GetExtraInfo("other:iscollection"), false) && !AL.tH(info.GetExtraInfo("other:isnavigation"), false) && AL.tH(info.GetExtraInfo("other:supportsorderby"), true))
                 {
                     string path = GetColumnPath(column, columns, navigationPath);
-                    if ((!plainQuery || !AL.tS("navigation_set", navigationMode)) && !path.StartsWith("EvdeFen/"))
+                    if ((!plainQuery || !AL.EqualsIgnoreCase("navigation_set", navigationMode)) && !path.StartsWith("EvdeFen/"))
                     {
                         orderBy = path;
                     }
@@ -1070,7 +1070,7 @@ namespace ceo190K
                 {
                     result = CriteriaOutcome.skipsql;
                 }
-                else if (!forExpand && criteria.GetOperator() == ComparisonType.EQUAL && ((leftOperand.D == QueryHelpers.OperandKind.KEYWORD_TABLE && AL.tS("EvdeFen.Filter", leftOperand.C) && rightOperand.D == QueryHelpers.OperandKind.STRING_CONSTANT) || (rightOperand.D == QueryHelpers.OperandKind.KEYWORD_TABLE && AL.tS("EvdeFen.Filter", rightOperand.C) && leftOperand.D == QueryHelpers.OperandKind.STRING_CONSTANT)))
+                else if (!forExpand && criteria.GetOperator() == ComparisonType.EQUAL && ((leftOperand.D == QueryHelpers.OperandKind.KEYWORD_TABLE && AL.EqualsIgnoreCase("EvdeFen.Filter", leftOperand.C) && rightOperand.D == QueryHelpers.OperandKind.STRING_CONSTANT) || (rightOperand.D == QueryHelpers.OperandKind.KEYWORD_TABLE && AL.EqualsIgnoreCase("EvdeFen.Filter", rightOperand.C) && leftOperand.D == QueryHelpers.OperandKind.STRING_CONSTANT)))
                 {
                     string keyword = "";
                     string value = "";
@@ -1780,8 +1780,8 @@ namespace ceo190K
             builder.Append((!functionName.Equals("expr") ? functionName : "")).Append("(");
             // contains and substringof take their arguments in opposite order. When the SQL name
             // differs from the mapped name, the two arguments are swapped.
-            if (formula.GetParameters().Size() == 2 && ((functionName.Equals("contains") && AL.tS("substringof", formula
-                .GetColumnName())) || (functionName.Equals("substringof") && AL.tS("contains", formula.GetColumnName()))))
+            if (formula.GetParameters().Size() == 2 && ((functionName.Equals("contains") && AL.EqualsIgnoreCase("substringof", formula
+                .GetColumnName())) || (functionName.Equals("substringof") && AL.EqualsIgnoreCase("contains", formula.GetColumnName()))))
             {
                 this.AppendFunctionArgument(formula.GetParameters().Get(1), parameterTypes[1], builder);
                 builder.Append(", ");
@@ -1846,15 +1846,15 @@ namespace ceo190K
         private static string GetAggregateName(SqlFormulaColumn formula, SqlFormulaColumn parent)
         {
             string name = formula.GetColumnName();
-            if (AL.tS(formula.GetColumnName(), "avg"))
+            if (AL.EqualsIgnoreCase(formula.GetColumnName(), "avg"))
             {
                 name = "average";
             }
-            else if (parent == null && AL.tS(formula.GetColumnName(), "count") && (formula.GetParameters().Size() == 0 || (formula.GetParameters().Size() == 1 && (formula.GetParameters().Get(0) is SqlGeneralColumn))))
+            else if (parent == null && AL.EqualsIgnoreCase(formula.GetColumnName(), "count") && (formula.GetParameters().Size() == 0 || (formula.GetParameters().Size() == 1 && (formula.GetParameters().Get(0) is SqlGeneralColumn))))
             {
                 name = "$count";
             }
-            else if (AL.tS(formula.GetColumnName(), "distinct") && parent != null && AL.tS("count", parent.GetColumnName()))
+            else if (AL.EqualsIgnoreCase(formula.GetColumnName(), "distinct") && parent != null && AL.EqualsIgnoreCase("count", parent.GetColumnName()))
             {
                 name = "countdistinct";
             }
@@ -1912,7 +1912,7 @@ namespace ceo190K
             bool known = false;
             foreach (string function in O)
             {
-                if (AL.tS(function, name))
+                if (AL.EqualsIgnoreCase(function, name))
                 {
                     known = true;
                     break;
@@ -2136,7 +2136,7 @@ namespace ceo190K
         private string GetAggregateReturnType(SqlFormulaColumn formula)
         {
             string type = "edm.int";
-            if (!AL.tS(formula.GetColumnName(), "count") && (AL.tS("min", formula.GetColumnName()) || AL.tS("max", formula.GetColumnName()) || (AL.tS("sum", formula.GetColumnName())) || AL.tS("avg", formula.GetColumnName())))
+            if (!AL.EqualsIgnoreCase(formula.GetColumnName(), "count") && (AL.EqualsIgnoreCase("min", formula.GetColumnName()) || AL.EqualsIgnoreCase("max", formula.GetColumnName()) || (AL.EqualsIgnoreCase("sum", formula.GetColumnName())) || AL.EqualsIgnoreCase("avg", formula.GetColumnName())))
             {
                 if (formula.GetParameters().Size() > 0)
                 {
@@ -2156,16 +2156,16 @@ namespace ceo190K
                     }
                 }
 
-                if (AL.tS("sum", formula.GetColumnName()))
+                if (AL.EqualsIgnoreCase("sum", formula.GetColumnName()))
                 {
-                    if (!AL.tS(type, "edm.double") && !AL.tS(type, "edm.decimal"))
+                    if (!AL.EqualsIgnoreCase(type, "edm.double") && !AL.EqualsIgnoreCase(type, "edm.decimal"))
                     {
                         type = "edm.int64";
                     }
                 }
-                else if (AL.tS("avg", formula.GetColumnName()))
+                else if (AL.EqualsIgnoreCase("avg", formula.GetColumnName()))
                 {
-                    if (!AL.tS(type, "edm.double") && !AL.tS(type, "edm.decimal"))
+                    if (!AL.EqualsIgnoreCase(type, "edm.double") && !AL.EqualsIgnoreCase(type, "edm.decimal"))
                     {
                         type = "edm.double";
                     }
@@ -2321,7 +2321,7 @@ namespace ceo190K
         private static bool HasFixedType(SqlFormulaColumn formula)
         {
             bool isFixed = true;
-            if (AL.tS(formula.GetColumnName(), "round") || AL.tS(formula.GetColumnName(), "floor") || AL.tS(formula.GetColumnName(), "ceiling") || AL.tS(formula.GetColumnName(), "expr"))
+            if (AL.EqualsIgnoreCase(formula.GetColumnName(), "round") || AL.EqualsIgnoreCase(formula.GetColumnName(), "floor") || AL.EqualsIgnoreCase(formula.GetColumnName(), "ceiling") || AL.EqualsIgnoreCase(formula.GetColumnName(), "expr"))
             {
                 isFixed = false;
             }
@@ -2364,7 +2364,7 @@ namespace ceo190K
             {
                 if (op.Equals("add") || (op.Equals("sub")))
                 {
-                    if (AL.tS(left.DataType, right.DataType))
+                    if (AL.EqualsIgnoreCase(left.DataType, right.DataType))
                     {
                         type = left.DataType;
                     }
@@ -2379,13 +2379,13 @@ namespace ceo190K
                 }
                 else if (op.Equals("mul"))
                 {
-                    if ((AL.tS(left.DataType, "Edm.Double") || AL.tS(left.DataType, "Edm.Decimal")))
+                    if ((AL.EqualsIgnoreCase(left.DataType, "Edm.Double") || AL.EqualsIgnoreCase(left.DataType, "Edm.Decimal")))
                     {
-                        if (AL.tS(left.DataType, right.DataType))
+                        if (AL.EqualsIgnoreCase(left.DataType, right.DataType))
                         {
                             type = left.DataType;
                         }
-                        else if ((AL.tS(right.DataType, "Edm.Double") || AL.tS(right.DataType, "Edm.Decimal")))
+                        else if ((AL.EqualsIgnoreCase(right.DataType, "Edm.Double") || AL.EqualsIgnoreCase(right.DataType, "Edm.Decimal")))
                         {
                             if (left.IsFixed)
                             {
@@ -2403,7 +2403,7 @@ namespace ceo190K
                     }
                     else
                     {
-                        if ((AL.tS(right.DataType, "Edm.Double") || AL.tS(right.DataType, "Edm.Decimal")))
+                        if ((AL.EqualsIgnoreCase(right.DataType, "Edm.Double") || AL.EqualsIgnoreCase(right.DataType, "Edm.Decimal")))
                         {
                             type = right.DataType;
                         }
@@ -2415,13 +2415,13 @@ namespace ceo190K
                 }
                 else if (op.Equals("div"))
                 {
-                    if ((AL.tS(left.DataType, "Edm.Double") || AL.tS(left.DataType, "Edm.Decimal")))
+                    if ((AL.EqualsIgnoreCase(left.DataType, "Edm.Double") || AL.EqualsIgnoreCase(left.DataType, "Edm.Decimal")))
                     {
-                        if (AL.tS(left.DataType, right.DataType))
+                        if (AL.EqualsIgnoreCase(left.DataType, right.DataType))
                         {
                             type = left.DataType;
                         }
-                        else if ((AL.tS(right.DataType, "Edm.Double") || AL.tS(right.DataType, "Edm.Decimal")))
+                        else if ((AL.EqualsIgnoreCase(right.DataType, "Edm.Double") || AL.EqualsIgnoreCase(right.DataType, "Edm.Decimal")))
                         {
                             if (left.IsFixed)
                             {
@@ -2439,7 +2439,7 @@ namespace ceo190K
                     }
                     else
                     {
-                        if ((AL.tS(right.DataType, "Edm.Double") || AL.tS(right.DataType, "Edm.Decimal")))
+                        if ((AL.EqualsIgnoreCase(right.DataType, "Edm.Double") || AL.EqualsIgnoreCase(right.DataType, "Edm.Decimal")))
                         {
                             type = right.DataType;
                         }
@@ -2451,7 +2451,7 @@ namespace ceo190K
                 }
                 else if (op.Equals("mod"))
                 {
-                    if ((AL.tS(left.DataType, "Edm.Double") || AL.tS(left.DataType, "Edm.Decimal")))
+                    if ((AL.EqualsIgnoreCase(left.DataType, "Edm.Double") || AL.EqualsIgnoreCase(left.DataType, "Edm.Decimal")))
                     {
                         type = "Edm.Int32";
                     }

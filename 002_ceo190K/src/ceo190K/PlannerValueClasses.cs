@@ -499,7 +499,7 @@ namespace ceo190K
 
 		public bool Fw(Idj other)
 		{
-			return AL.tS(this.FU(), other.FU()) && Idz.j(this, other);
+			return AL.EqualsIgnoreCase(this.FU(), other.FU()) && Idz.j(this, other);
 		}
 
 		public void Fd(Idr value)

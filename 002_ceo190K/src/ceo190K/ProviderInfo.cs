@@ -85,56 +85,56 @@ namespace ceo190K {
 /// branch returns null.
 /// </summary>
 public static string T(string name){
-    if( AL.tS("Product",name)){
+    if( AL.EqualsIgnoreCase("Product",name)){
       return d;
     }
-    else if(AL.tS("Version",name)){
+    else if(AL.EqualsIgnoreCase("Version",name)){
       return eww;
     }
-    else if(AL.tS("Datasource",name)){
+    else if(AL.EqualsIgnoreCase("Datasource",name)){
       return j;
   }
-    else if(AL.tS("NodeId",name)){
+    else if(AL.EqualsIgnoreCase("NodeId",name)){
       // NodeId is computed on every call rather than stored in a field.
       return VtW.L();
- }else if(AL.tS("HelpURL",name)){
+ }else if(AL.EqualsIgnoreCase("HelpURL",name)){
       return "https://docs.vendor.example/help/CEE/ado/default.htm";
  }
-    else if(AL.tS("SKU",name)){
+    else if(AL.EqualsIgnoreCase("SKU",name)){
       return "CEE";
     }
-    else if(AL.tS("License",name)){
+    else if(AL.EqualsIgnoreCase("License",name)){
       return bEm.Y();
     }
-    else if( AL.tS("Location",name)){
+    else if( AL.EqualsIgnoreCase("Location",name)){
       // This is the path of the assembly that holds this class, not of the calling application.
       return   System.Reflection.Assembly.GetExecutingAssembly().Location;
     }
-    else if( AL.tS("Environment",name)){
+    else if( AL.EqualsIgnoreCase("Environment",name)){
       // This is the runtime version reported by the CLR, which can differ from the framework
       // version named in s.
       return   Environment.Version.ToString();
     }
-    else if( AL.tS("DataSyncVersion",name)){
+    else if( AL.EqualsIgnoreCase("DataSyncVersion",name)){
       return   "Standard";
     }
-    else if( AL.tS("DataSyncCategory",name)){
+    else if( AL.EqualsIgnoreCase("DataSyncCategory",name)){
       return   "Source";
     }
-    else if( AL.tS("AppCfg",name)){
+    else if( AL.EqualsIgnoreCase("AppCfg",name)){
       return   "OAUTH_WEB";
     }
-    else if( AL.tS("DefaultLocation",name)){
+    else if( AL.EqualsIgnoreCase("DefaultLocation",name)){
       // Comes from DefaultLocation(), which returns the same string as the default of the
       // "Location" record in f(). If one of them changes, the other must change too.
       return DefaultLocation();
     }
-    else if( AL.tS("RealDB",name)){
+    else if( AL.EqualsIgnoreCase("RealDB",name)){
       // Returned as the string "false", not as a bool, because every branch returns a string.
       return "false";
   }
 else
-  if(AL.tS("SNO",name)){
+  if(AL.EqualsIgnoreCase("SNO",name)){
   try{
     return bEm.D(null,null,null);
   }catch(Exception){}

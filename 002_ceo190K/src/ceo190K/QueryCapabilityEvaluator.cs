@@ -68,7 +68,7 @@ namespace ceo190K {
 						if (!check) {
 							dfo.Pc(dfm);
 							dfo.PX(v);
-							isNavigation = AL.tS(tableKind, "navigation_set") || AL.tS(tableKind, "navigation_single");
+							isNavigation = AL.EqualsIgnoreCase(tableKind, "navigation_set") || AL.EqualsIgnoreCase(tableKind, "navigation_single");
 							dfo.Pj(isNavigation);
 							dfo.Y(a);
 							dfo.j("4.0");
@@ -132,7 +132,7 @@ namespace ceo190K {
 				result = false;
 			} else {
 				supported = true;
-				check = !supported || !(column is SqlFormulaColumn) || !this.u && !this.q && !AL.tS("count", column.GetColumnName());
+				check = !supported || !(column is SqlFormulaColumn) || !this.u && !this.q && !AL.EqualsIgnoreCase("count", column.GetColumnName());
 				if (!check) {
 					formula = (SqlFormulaColumn)column;
 					check = !this.u;
@@ -147,12 +147,12 @@ namespace ceo190K {
 						m = false;
 					}
 
-					check = supported || !AL.tS(formula.GetColumnName(), "count") || formula.GetParameters().Size() != 0 && (formula.GetParameters().Size() != 1 || !(formula.GetParameters().Get(0) is SqlGeneralColumn));
+					check = supported || !AL.EqualsIgnoreCase(formula.GetColumnName(), "count") || formula.GetParameters().Size() != 0 && (formula.GetParameters().Size() != 1 || !(formula.GetParameters().Get(0) is SqlGeneralColumn));
 					if (!check) {
 						supported = true;
 					}
 					else {
-						check = !supported || !AL.tS(formula.GetColumnName(), "count") || !tableKind.Equals("navigation_set");
+						check = !supported || !AL.EqualsIgnoreCase(formula.GetColumnName(), "count") || !tableKind.Equals("navigation_set");
 						if (!check) {
 							supported = false;
 						}

@@ -37,7 +37,7 @@ namespace ceo190K {
             string envelope = "<?xml version=\"1.0\" encoding=\"utf-8\"?>\r\n<soap:Envelope xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\"\r\n               xmlns:xsd=\"http://www.w3.org/2001/XMLSchema\"\r\n               xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"\r\n               xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\"\r\n               xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\">\r\n  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{5}  </soap:Header>\r\n  <soap:Body>\r\n    <m:UpdateItem {1}>\r\n      <m:ItemChanges>\r\n        <t:ItemChange>\r\n          <t:ItemId Id=\"{2}\" ChangeKey=\"{3}\"/>\r\n          <t:Updates>\r\n{4}          </t:Updates>\r\n        </t:ItemChange>\r\n      </m:ItemChanges>\r\n    </m:UpdateItem>\r\n  </soap:Body>\r\n</soap:Envelope>\r\n";
 
             // Calendar and Tasks items need extra preparation before the updates are built.
-            if (AL.tS(folderName, "Calendar") || AL.tS(folderName, "Tasks")) {
+            if (AL.EqualsIgnoreCase(folderName, "Calendar") || AL.EqualsIgnoreCase(folderName, "Tasks")) {
                 D(O, folderName);
             }
             string updates;
@@ -225,7 +225,7 @@ namespace ceo190K {
                             while (enumerator.MoveNext()) {
                                 WrittenField existing = enumerator.get_Current();
                                 SimpleList<string> commonSegments = existing.o(path);
-                                if (commonSegments.Size() > 1 && AL.tS(existing.C(), fieldUri)) {
+                                if (commonSegments.Size() > 1 && AL.EqualsIgnoreCase(existing.C(), fieldUri)) {
                                     // The FieldURI entry for this position is removed from the
                                     // map, so the merged position emits no FieldURI of its own.
                                     map.Take(changePath + "/t:FieldURI@FieldURI");
@@ -320,9 +320,9 @@ namespace ceo190K {
             var attributes = "ConflictResolution=\"AlwaysOverwrite\"";
             string disposition = " MessageDisposition=\"SaveOnly\"";
             string invitations = (AL.fM(O.nU("sendmeetinginvitations")) ? " SendMeetingInvitationsOrCancellations=\"SendToNone\"" : (" SendMeetingInvitationsOrCancellations=\"" + O.nU("sendmeetinginvitations") + "\""));
-            if (AL.tS(folderName, "calendar") || folderName.ToLower().Contains("attendees")) {
+            if (AL.EqualsIgnoreCase(folderName, "calendar") || folderName.ToLower().Contains("attendees")) {
                 attributes += invitations;
-            } else if (!AL.tS(folderName, "contacts") && !AL.tS(folderName, "tasks")) {
+            } else if (!AL.EqualsIgnoreCase(folderName, "contacts") && !AL.EqualsIgnoreCase(folderName, "tasks")) {
                 attributes += disposition;
             }
 
@@ -409,7 +409,7 @@ namespace ceo190K {
                 foreach (var own in ownArray) {
                     string[] otherArray = otherSegments;
                     foreach (var other in otherArray) {
-                        if (AL.tS(own, other)) {
+                        if (AL.EqualsIgnoreCase(own, other)) {
                             common.Add(own);
                         }
                     }
@@ -522,7 +522,7 @@ namespace ceo190K {
                     // the values become a single quoted equality with quotes doubled. Otherwise
                     // they are spliced into IN (...) as given, so they must already be valid SQL
                     // literals.
-                    result = ((@operator != ComparisonType.IN || !AL.tS(columnName, column)) ? base.Visit(expression) : ((valueCount <= 0) ? SqlParser.Parse("select * from t where [" + column + "]='" + (values ?? "").Replace("'", "''") + "'").GetSelect().GetCriteria() : SqlParser.Parse("select * from t where [" + column + "] IN (" + values + ")").GetSelect().GetCriteria()));
+                    result = ((@operator != ComparisonType.IN || !AL.EqualsIgnoreCase(columnName, column)) ? base.Visit(expression) : ((valueCount <= 0) ? SqlParser.Parse("select * from t where [" + column + "]='" + (values ?? "").Replace("'", "''") + "'").GetSelect().GetCriteria() : SqlParser.Parse("select * from t where [" + column + "] IN (" + values + ")").GetSelect().GetCriteria()));
                 }
             } else {
                 result = base.Visit(expression);
@@ -657,7 +657,7 @@ namespace ceo190K {
             }
 
             // The client id and secret are required for every grant except PASSWORD.
-            if (!AL.tS(F, "PASSWORD") && (AL.fM(P) || AL.fM(j)))
+            if (!AL.EqualsIgnoreCase(F, "PASSWORD") && (AL.fM(P) || AL.fM(j)))
             {
                 throw OAuthErrors.E("GetOAuthAccessToken", "The OAuthClientId and OAuthClientSecret values must be specified.");
             }
@@ -747,7 +747,7 @@ namespace ceo190K {
             base.O = "2.0";
             SetEndpointUrls();
             K(outputs);
-            if (AL.tS(endpointVersion, "2.0")) {
+            if (AL.EqualsIgnoreCase(endpointVersion, "2.0")) {
                 k = outputs.nX("scope");
             } else {
                 a = resource;
@@ -814,9 +814,9 @@ namespace ceo190K {
             outputs.yh("authscheme", "NONE");
             // The client credential grant cannot use the "common" tenant. On the 2.0 endpoint it
             // also uses the Graph default scope.
-            if (F != null && AL.tS(F, "CLIENT"))
+            if (F != null && AL.EqualsIgnoreCase(F, "CLIENT"))
             {
-                if (AL.tS(endpointVersion, "2.0"))
+                if (AL.EqualsIgnoreCase(endpointVersion, "2.0"))
                 {
                     outputs.yh("oauthparam:scope", "https://graph.microsoft.com/.default");
                     outputs.yh("other_options", " ");
@@ -837,7 +837,7 @@ namespace ceo190K {
 
         private void SetEndpointUrls()
         {
-            int endpointIndex = (AL.tS(endpointVersion, "2.0") ? 1 : 0);
+            int endpointIndex = (AL.EqualsIgnoreCase(endpointVersion, "2.0") ? 1 : 0);
             if (!AL.fM(I))
             {
                 endpointIndex = 2;

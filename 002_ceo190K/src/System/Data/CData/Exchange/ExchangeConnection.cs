@@ -76,7 +76,7 @@ namespace System.Data.CData.Exchange {
 					ConnectionStringPair cC;
 					while ((cC = cL.K()) != null)
 					{
-						if (AL.tS("OEMKey", cC.r))
+						if (AL.EqualsIgnoreCase("OEMKey", cC.r))
 						{
 							string dQ = cC.E;
 							if (dQ != null)

@@ -667,7 +667,7 @@ namespace System.Data.CData.OAuthUtilities {
 					JSObj.Select(JSObj.SelectedPath() + "/" + JSObj.MemberName(i));
 					String Type = JSObj.NodeType();
 					//skip nulls
-					if(!AL.tS(Type, "NULL")) {
+					if(!AL.EqualsIgnoreCase(Type, "NULL")) {
 						String Key = JSObj.NodeName();
 						String Value = JSObj.NodeValue();
 						m_Hashtable.Add(new OAuthParameter(Key,Value, false));
