@@ -44,7 +44,7 @@ namespace ceo190K {
 
 		/// <summary>Whether SupportEnhancedSQL is on, so that the in-memory rest of a query (EnhancedDataAccess) applies what the request leaves out.</summary>
 		private bool Enhanced {
-			get { return AL.tH(connection.GetConnectionProperty("supportenhancedsql"), true); }
+			get { return AL.ParseBool(connection.GetConnectionProperty("supportenhancedsql"), true); }
 		}
 
 		/// <summary>The input of a Graph procedure: the Graph root as its url.</summary>
@@ -151,7 +151,7 @@ namespace ceo190K {
 			}
 			int affected = 0;
 			foreach (OperationItem row in rows) {
-				affected += AL.tm(row.nX("@affectedrows"), 0);
+				affected += AL.ParseInt(row.nX("@affectedrows"), 0);
 			}
 			return new ItemResultSet(new ColumnInfo[0], new OperationItem[0], affected, -1);
 		}
@@ -377,7 +377,7 @@ namespace ceo190K {
 			}
 			string text = row.nX(name);
 			switch (dataType) {
-				case ColumnInfo.DATA_TYPE_BOOLEAN: return AL.tH(text, false);
+				case ColumnInfo.DATA_TYPE_BOOLEAN: return AL.ParseBool(text, false);
 				case ColumnInfo.DATA_TYPE_INTEGER: return int.Parse(text, CultureInfo.InvariantCulture);
 				case ColumnInfo.DATA_TYPE_DATE:
 				case ColumnInfo.DATA_TYPE_TIMESTAMP: return DateTime.Parse(text, CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal | DateTimeStyles.AssumeUniversal);

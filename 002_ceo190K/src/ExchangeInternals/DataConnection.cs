@@ -146,7 +146,7 @@ namespace ceo190K {
 
 		/// <summary>The data access chain the connection's statements run through (ExchangeProviderConfig.m).</summary>
 		internal IDataAccess iO() {
-			DataAccessOptions options = AL.tH(GetConnectionProperty("supportenhancedsql"), true) ? DataAccessOptions.EnhancedQuery : DataAccessOptions.Default;
+			DataAccessOptions options = AL.ParseBool(GetConnectionProperty("supportenhancedsql"), true) ? DataAccessOptions.EnhancedQuery : DataAccessOptions.Default;
 			return ExchangeProviderConfig.m(this, options);
 		}
 
@@ -277,12 +277,12 @@ namespace ceo190K {
 
 		/// <summary>A property read as an integer, with a default.</summary>
 		internal int G(string name, int defaultValue) {
-			return AL.tm(GetConnectionProperty(name), defaultValue);
+			return AL.ParseInt(GetConnectionProperty(name), defaultValue);
 		}
 
 		/// <summary>A property read as a boolean, with a default.</summary>
 		internal bool eP(string name, bool defaultValue) {
-			return AL.tH(GetConnectionProperty(name), defaultValue);
+			return AL.ParseBool(GetConnectionProperty(name), defaultValue);
 		}
 
 		public string GetCatalogName() {
@@ -370,10 +370,10 @@ namespace ceo190K {
 						extra.Add(name, row.nX(name));
 					}
 				}
-				string type = AL.tN(row.nX("DataTypeName"), "string");
-				bool key = AL.tH(row.nX("IsKey"), false);
-				columns.Add(new ColumnInfo(columns.Count, null, GetCatalogName(), GetSchemaName(), table, null, row.nX("ColumnName"), null, DataTypeNames.A(type), AL.tm(row.nX("ColumnSize"), 0),
-					AL.tm(row.nX("NumericPrecision"), 0), AL.tm(row.nX("NumericScale"), 0), type, false, true, false, AL.tH(row.nX("IsNullable"), true), AL.tH(row.nX("IsReadOnly"), false), key, false,
+				string type = AL.DefaultIfEmpty(row.nX("DataTypeName"), "string");
+				bool key = AL.ParseBool(row.nX("IsKey"), false);
+				columns.Add(new ColumnInfo(columns.Count, null, GetCatalogName(), GetSchemaName(), table, null, row.nX("ColumnName"), null, DataTypeNames.A(type), AL.ParseInt(row.nX("ColumnSize"), 0),
+					AL.ParseInt(row.nX("NumericPrecision"), 0), AL.ParseInt(row.nX("NumericScale"), 0), type, false, true, false, AL.ParseBool(row.nX("IsNullable"), true), AL.ParseBool(row.nX("IsReadOnly"), false), key, false,
 					row.nX("Description"), AL.fM(row.nX("References")) ? null : row.nX("References"), extra));
 			}
 			return graphColumns[table] = columns.ToArray();

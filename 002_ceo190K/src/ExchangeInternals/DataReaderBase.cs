@@ -895,7 +895,7 @@ namespace EvdeFen.ADO.NET.Exchange
                 for (int i = 0; i < columns.Length; i++)
                 {
                     ColumnInfo c = columns[i];
-                    table.Rows.Add(c.GetColumnAlias(), i, c.GetColumnSize(), c.GetPrecision(), c.GetScale(), FieldType(c.GetDataType()), c.GetDataTypeName(), c.GetIsNullable(), c.GetIsReadonly(), c.GetIsKey(), c.GetIsAutoIncrement(), AL.tN(c.GetTableName(), sourceName), c.GetColumnName());
+                    table.Rows.Add(c.GetColumnAlias(), i, c.GetColumnSize(), c.GetPrecision(), c.GetScale(), FieldType(c.GetDataType()), c.GetDataTypeName(), c.GetIsNullable(), c.GetIsReadonly(), c.GetIsKey(), c.GetIsAutoIncrement(), AL.DefaultIfEmpty(c.GetTableName(), sourceName), c.GetColumnName());
                 }
             }
             return table;

@@ -41,7 +41,7 @@ namespace ceo190K {
 			}
 			P = readOnly.ToArray();
 			U = new EwsRestrictionBuilder(statement, djh, O.GetStatementType(), false);
-			U.enhancedSql = AL.tH(y.GetConnectionProperty("supportenhancedsql"), true);
+			U.enhancedSql = AL.ParseBool(y.GetConnectionProperty("supportenhancedsql"), true);
 		}
 
 		/// <summary>The path of a table's items in an EWS response, such as "/Items/CalendarItem".</summary>
@@ -71,7 +71,7 @@ namespace ceo190K {
 				case ColumnInfo.DATA_TYPE_TIME:
 					return "edm.time";
 				default:
-					return AL.tN(column.GetDataTypeName(), "");
+					return AL.DefaultIfEmpty(column.GetDataTypeName(), "");
 			}
 		}
 

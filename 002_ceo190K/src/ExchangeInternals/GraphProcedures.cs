@@ -31,7 +31,7 @@ namespace ceo190K {
 			translator.p(query.GetSelect().GetCriteria());
 			ddq = translator;
 			v = ddr = translator.B();
-			dds = AL.tN(translator.W(), "entityhref");
+			dds = AL.DefaultIfEmpty(translator.W(), "entityhref");
 			w.yh("format", "JSON");
 			dde = "4.0";
 			T(h);
@@ -74,10 +74,10 @@ namespace ceo190K {
 			foreach (SqlColumn column in query.GetStatement().GetColumns()) {
 				foreach (ColumnInfo info in columns) {
 					if (!StringHelpers.EqualsIgnoreCase(info.GetColumnName(), column.GetColumnName()) || info.GetIsReadonly()) continue;
-					string name = AL.tN(info.GetExtraInfo("other:internalcolumnname"), info.GetColumnName());
+					string name = AL.DefaultIfEmpty(info.GetExtraInfo("other:internalcolumnname"), info.GetColumnName());
 					w.yq("propertyname", name);
 					w.yq("propertyvalue", column.IsValueNull() ? "" : column.EvaluateValue().GetValueAsString(""));
-					w.yq("propertytype", AL.tN(info.GetExtraInfo("other:internaldatatype"), j(info.GetDataType())));
+					w.yq("propertytype", AL.DefaultIfEmpty(info.GetExtraInfo("other:internaldatatype"), j(info.GetDataType())));
 				}
 			}
 		}
@@ -155,7 +155,7 @@ namespace ceo190K {
 			L(context);
 			string table = context.nU("tablename");
 			TableInfo info = QueryHelpers.Y(context, table, true);
-			entityTypeName = AL.tN(info.GetExtraInfo("entity"), table);
+			entityTypeName = AL.DefaultIfEmpty(info.GetExtraInfo("entity"), table);
 			odataTableName = table;
 			navigationPropertiesAsViews = false;
 			p(context);
@@ -245,7 +245,7 @@ namespace ceo190K {
 				throw GraphResources.K("500", "Column {0} is required", "MessageId");
 			}
 			string content = !AL.fM(w.nX("LocalFile")) ? AL.fN(AL.T(AL.A(dcy, w.nX("LocalFile")))) : w.nX("ContentBytes");
-			Dictionary<string, object> body = new Dictionary<string, object> { { "@odata.type", "#microsoft.graph.fileAttachment" }, { "name", AL.tN(w.nX("FileName"), Path.GetFileName(w.nX("LocalFile"))) }, { "contentBytes", content } };
+			Dictionary<string, object> body = new Dictionary<string, object> { { "@odata.type", "#microsoft.graph.fileAttachment" }, { "name", AL.DefaultIfEmpty(w.nX("FileName"), Path.GetFileName(w.nX("LocalFile"))) }, { "contentBytes", content } };
 			g = w.nX("url") + O + owner + "/attachments";
 			M = new JavaScriptSerializer().Serialize(body);
 		}

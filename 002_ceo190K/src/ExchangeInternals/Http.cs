@@ -261,7 +261,7 @@ namespace ceo190K {
 
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(settings.url);
 			request.Method = method;
-			int timeout = AL.tm(settings.settings.nX("timeout"), 60);
+			int timeout = AL.ParseInt(settings.settings.nX("timeout"), 60);
 			if (timeout > 0) {
 				request.Timeout = timeout * 1000;
 				request.ReadWriteTimeout = timeout * 1000;
@@ -330,7 +330,7 @@ namespace ceo190K {
 		/// <summary>Applies the authscheme of the settings: BASIC, DIGEST, NTLM, NEGOTIATE, OAUTH or NONE.</summary>
 		private void Authenticate(HttpWebRequest request) {
 			OperationItem s = settings.settings;
-			string scheme = AL.tN(s.nX("authscheme"), "BASIC").ToUpperInvariant();
+			string scheme = AL.DefaultIfEmpty(s.nX("authscheme"), "BASIC").ToUpperInvariant();
 			if (!AL.fM(settings.authorization)) {
 				request.Headers[HttpRequestHeader.Authorization] = settings.authorization;
 				return;
@@ -362,7 +362,7 @@ namespace ceo190K {
 		/// </summary>
 		private void Certificate(HttpWebRequest request) {
 			OperationItem s = settings.settings;
-			string expected = AL.tN(s.nX("sslcert"), s.nX("sslservercert")).Trim();
+			string expected = AL.DefaultIfEmpty(s.nX("sslcert"), s.nX("sslservercert")).Trim();
 			if (AL.fM(expected)) {
 				return;
 			}
@@ -389,7 +389,7 @@ namespace ceo190K {
 			if (AL.fM(server)) {
 				return;
 			}
-			WebProxy proxy = new WebProxy(server, AL.tm(s.nX("proxy_port"), 80));
+			WebProxy proxy = new WebProxy(server, AL.ParseInt(s.nX("proxy_port"), 80));
 			if (!AL.fM(s.nX("proxy_user"))) {
 				proxy.Credentials = new NetworkCredential(s.nX("proxy_user"), s.nX("proxy_password"));
 			}

@@ -33,8 +33,8 @@ namespace ceo190K {
 					values.Add(key, extraInfo.Get(key));
 				}
 			}
-			return new ColumnInfo(ordinal, null, catalog, schema, table, table, name, name, DataTypeNames.A(typeName), AL.tm(size, 0), 0, 0, typeName,
-				isGenerated, false, AL.tH(hidden, false), isNullable, isReadonly, isKey, isAutoIncrement, description, reference, values);
+			return new ColumnInfo(ordinal, null, catalog, schema, table, table, name, name, DataTypeNames.A(typeName), AL.ParseInt(size, 0), 0, 0, typeName,
+				isGenerated, false, AL.ParseBool(hidden, false), isNullable, isReadonly, isKey, isAutoIncrement, description, reference, values);
 		}
 
 		/// <summary>
@@ -435,7 +435,7 @@ namespace ceo190K {
 			ColumnInfo[] all = columns != null ? columns.A() : connection.GetColumns(null, null, statement.GetTableName());
 			int limit = -1;
 			if (statement.GetLimitExpr() != null && statement.GetLimitExpr().IsEvaluatable()) {
-				limit = AL.tm(statement.GetLimitExpr().Evaluate().GetValueAsString(null), -1);
+				limit = AL.ParseInt(statement.GetLimitExpr().Evaluate().GetValueAsString(null), -1);
 			}
 			this.rows = new ItemResultSet(ProcedureDataAccess.Selected(statement, all), rows.ToArray(), -1, limit);
 		}

@@ -22,8 +22,8 @@ namespace ceo190K {
 		/// OAuthClientSecret, else the given defaults; a default callback URL fills an empty one.
 		/// </summary>
 		internal static void z(IDataConnection connection, OperationItem outputs, string defaultClientId, string defaultClientSecret, string defaultCallbackUrl) {
-			outputs.yc("client_id", AL.tN(connection.GetConnectionProperty("OAuthClientId"), defaultClientId ?? ""));
-			outputs.yc("client_secret", AL.tN(connection.GetConnectionProperty("OAuthClientSecret"), defaultClientSecret ?? ""));
+			outputs.yc("client_id", AL.DefaultIfEmpty(connection.GetConnectionProperty("OAuthClientId"), defaultClientId ?? ""));
+			outputs.yc("client_secret", AL.DefaultIfEmpty(connection.GetConnectionProperty("OAuthClientSecret"), defaultClientSecret ?? ""));
 			if (AL.fM(outputs.nX("callbackurl")) && !AL.fM(defaultCallbackUrl)) {
 				outputs.yc("callbackurl", defaultCallbackUrl);
 			}
@@ -76,12 +76,12 @@ namespace ceo190K {
 	internal class OAuthAccessTokenOperation : IOperation {
 		public void R(OperationContext context) {
 			OperationItem input = context.qa();
-			string grant = AL.tN(input.nX("granttype"), "CODE").ToUpperInvariant();
+			string grant = AL.DefaultIfEmpty(input.nX("granttype"), "CODE").ToUpperInvariant();
 			StringBuilder body = new StringBuilder();
 			switch (grant) {
 				case "REFRESH":
 					OAuthAuthorizationUrlOperation.Append(body, "grant_type", "refresh_token");
-					OAuthAuthorizationUrlOperation.Append(body, "refresh_token", AL.tN(input.nX("OAuthRefreshToken"), input.nX("AuthToken")));
+					OAuthAuthorizationUrlOperation.Append(body, "refresh_token", AL.DefaultIfEmpty(input.nX("OAuthRefreshToken"), input.nX("AuthToken")));
 					break;
 				case "CLIENT":
 					OAuthAuthorizationUrlOperation.Append(body, "grant_type", "client_credentials");

@@ -113,10 +113,10 @@ namespace ceo190K {
 		/// <summary>The hash of the signature: 0, SHA-1, the one RSA-SHA1 signs with.</summary>
 		public void H(int hash) { }
 		public void T() { data = ""; signature = null; }
-		public void T(string name) { store = AL.tN(name, "MY"); }
-		public void m(string type) { storeType = AL.tN(type, "USER"); }
+		public void T(string name) { store = AL.DefaultIfEmpty(name, "MY"); }
+		public void m(string type) { storeType = AL.DefaultIfEmpty(type, "USER"); }
 		public void r(string secret) { password = secret ?? ""; }
-		public void V(string name) { subject = AL.tN(name, "*"); }
+		public void V(string name) { subject = AL.DefaultIfEmpty(name, "*"); }
 
 		public void j() {
 			X509Certificate2 certificate = Certificate();

@@ -127,10 +127,10 @@ namespace ceo190K {
 				} else if (type.Equals("edm.duration")) {
 					value = "duration'" + value + "'";
 				} else if (type.EndsWith("edm.boolean")) {
-					value = AL.tH(value, false) ? "true" : "false";
+					value = AL.ParseBool(value, false) ? "true" : "false";
 				} else if (type.Equals("edm.string")) {
 					value = value.Replace("'", "''");
-					value = "'" + (encodeValue ? AL.ff(value) : value) + "'";
+					value = "'" + (encodeValue ? AL.EscapeUrl(value) : value) + "'";
 				}
 			} else {
 				if (type.Equals("edm.datetime")) {
@@ -150,14 +150,14 @@ namespace ceo190K {
 				} else if (type.Equals("edm.single") || type.Equals("edm.float")) {
 					value = value + "f";
 				} else if (type.Equals("edm.binary")) {
-					value = "binary'" + (encodeValue ? AL.ff(value) : value) + "'";
+					value = "binary'" + (encodeValue ? AL.EscapeUrl(value) : value) + "'";
 				} else if (type.EndsWith("edm.boolean")) {
-					value = AL.tH(value, false) ? "true" : "false";
+					value = AL.ParseBool(value, false) ? "true" : "false";
 				} else if (type.StartsWith("edm.geography")) {
-					value = "geography'" + (encodeValue ? AL.ff(value) : value) + "'";
+					value = "geography'" + (encodeValue ? AL.EscapeUrl(value) : value) + "'";
 				} else if (type.Equals("edm.string")) {
 					value = value.Replace("'", "''");
-					value = "'" + (encodeValue ? AL.ff(value) : value) + "'";
+					value = "'" + (encodeValue ? AL.EscapeUrl(value) : value) + "'";
 				}
 			}
 			return value;

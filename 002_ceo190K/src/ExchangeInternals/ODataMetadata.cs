@@ -107,11 +107,11 @@ namespace ceo190K {
 			size[0] = 1000;
 			int bar = next.IndexOf('|');
 			if (bar > 0) {
-				size[0] = AL.tm(next.Substring(0, bar), 1000);
+				size[0] = AL.ParseInt(next.Substring(0, bar), 1000);
 				next = next.Substring(bar + 1);
 			}
 			int eq = next.IndexOf('=');
-			return AL.tm(eq >= 0 ? next.Substring(eq + 1) : next, 0);
+			return AL.ParseInt(eq >= 0 ? next.Substring(eq + 1) : next, 0);
 		}
 	}
 
@@ -126,7 +126,7 @@ namespace ceo190K {
 		public void R(OperationContext context) {
 			this.C = new ODataService(context);
 			this.H(context);
-			this.C.m(context.nU("url"), AL.tN(context.nU("urltype"), "direct"), context.nU("method"));
+			this.C.m(context.nU("url"), AL.DefaultIfEmpty(context.nU("urltype"), "direct"), context.nU("method"));
 		}
 
 		public string c() {

@@ -137,7 +137,7 @@ namespace ceo190K {
 			HttpRequestSettings request = new HttpRequestSettings(context.qa());
 			request.lM(url);
 			request.Method(method);
-			request.xi(AL.tN(contentType, "application/json"));
+			request.xi(AL.DefaultIfEmpty(contentType, "application/json"));
 			request.u("application/json");
 			if (!AL.fM(context.nU("cookies"))) {
 				request.A("Cookie", context.nU("cookies").Replace("\r\n", "; "));

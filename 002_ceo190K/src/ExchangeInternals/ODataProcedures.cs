@@ -46,18 +46,18 @@ namespace ceo190K {
 			}
 			string kind = row.nX("kind");
 			string name = row.nX("name");
-			string title = AL.tN(row.nX("title"), name);
+			string title = AL.DefaultIfEmpty(row.nX("title"), name);
 			if (!seenNames.Contains(title) && !AL.fM(kind) && (kind.Equals("EntitySet") || kind.Equals("Singleton"))) {
 				dcy.Ul("TableName", bL(useSimpleNames ? AL.fi(title) : title));
 				dcy.Ul("other:TableRealName", name);
 				string href = row.nX("href");
 				if (AL.fM(href)) {
-					href = entityBaseUrl + AL.ff(name);
+					href = entityBaseUrl + AL.EscapeUrl(name);
 				}
 				dcy.Ul("other:TableHref", href);
 				dcy.Ul("other:TableKind", kind);
 				dcy.Ul("other:ContentType", contentType);
-				if (allowResourceUrl && !AL.fM(row.nX("href")) && AL.tN(ddd.GetConnectionProperty("Url"), "").Contains(row.nX("href"))) {
+				if (allowResourceUrl && !AL.fM(row.nX("href")) && AL.DefaultIfEmpty(ddd.GetConnectionProperty("Url"), "").Contains(row.nX("href"))) {
 					dcy.Ul("other:IsResourceURL", "true");
 					dcy.Ul("Description", "The ResourceUrl table.");
 				} else {
@@ -111,7 +111,7 @@ namespace ceo190K {
 			connection = target;
 			schemas.Clear();
 			Initialize();
-			DbOptionBuilder options = schemas.Get(AL.tN(yq(), "").ToLower());
+			DbOptionBuilder options = schemas.Get(AL.DefaultIfEmpty(yq(), "").ToLower());
 			return options == null ? null : options.Build();
 		}
 	}

@@ -70,7 +70,7 @@ namespace ceo190K {
 			if (!AL.fM(version) && !version.ToUpper().Equals("AUTO")) return version;
 			version = ddd.GetConnectionProperty("_DetectedODataVersion");
 			if (!AL.fM(version)) return version;
-			string source = AL.tN(ddd.GetConnectionProperty("HTTPTestFile"), ddd.GetConnectionProperty("Url"));
+			string source = AL.DefaultIfEmpty(ddd.GetConnectionProperty("HTTPTestFile"), ddd.GetConnectionProperty("Url"));
 			version = ODataMetadataParser.r(source);
 			return AL.fM(version) || version == "-1.0" ? "3.0" : version;
 		}
@@ -85,7 +85,7 @@ namespace ceo190K {
 
 		/// <summary>The format of the table (other:ContentType), when it names one.</summary>
 		protected internal void T(OperationItem state, TableInfo table) {
-			string format = AL.tN(ddd.GetConnectionProperty("Format"), table == null ? "" : table.GetExtraInfo("other:ContentType"));
+			string format = AL.DefaultIfEmpty(ddd.GetConnectionProperty("Format"), table == null ? "" : table.GetExtraInfo("other:ContentType"));
 			if (!AL.fM(format)) {
 				state.yh("format", format);
 			}
@@ -106,22 +106,22 @@ namespace ceo190K {
 				foreach (object key in columns.Keys) {
 					ODataColumn column = columns.Get((string)key);
 					if (!column.IsKey) continue;
-					string name = AL.tN(column.f, column.A);
-					string literal = row == null ? value : AL.tN(row.nX(column.f), row.nX(column.A));
-					keys.Add(new string[] { name, AL.tN(column.h, Q(column.dgd)), literal });
+					string name = AL.DefaultIfEmpty(column.f, column.A);
+					string literal = row == null ? value : AL.DefaultIfEmpty(row.nX(column.f), row.nX(column.A));
+					keys.Add(new string[] { name, AL.DefaultIfEmpty(column.h, Q(column.dgd)), literal });
 				}
 			} else if (row != null) {
 				foreach (ColumnInfo column in QueryHelpers.X(dcy, table.GetCatalogName(), table.GetSchemaName(), table.GetTableName())) {
-					if (!AL.tH(column.GetExtraInfo("other:internalkey"), false)) continue;
-					string name = AL.tN(column.GetExtraInfo("other:internalcolumnname"), column.GetColumnName());
-					keys.Add(new string[] { name, AL.tN(column.GetExtraInfo("other:internaldatatype"), j(column.GetDataType())), row.nX(name) });
+					if (!AL.ParseBool(column.GetExtraInfo("other:internalkey"), false)) continue;
+					string name = AL.DefaultIfEmpty(column.GetExtraInfo("other:internalcolumnname"), column.GetColumnName());
+					keys.Add(new string[] { name, AL.DefaultIfEmpty(column.GetExtraInfo("other:internaldatatype"), j(column.GetDataType())), row.nX(name) });
 				}
 			}
 			foreach (string[] key in keys) {
 				if (key[0].StartsWith("EvdeFen.") || AL.fM(key[2])) continue;
 				string literal = ODataLiterals.H(key[1], key[2], version, "", false, dateFormat, dateTimeFormat, dateTimeOffsetFormat, ddg, true);
 				builder.Append(builder.Length() == 0 ? href + "(" : ",");
-				builder.Append(keys.Count > 1 ? AL.ff(key[0]) + "=" + literal : literal);
+				builder.Append(keys.Count > 1 ? AL.EscapeUrl(key[0]) + "=" + literal : literal);
 			}
 			if (builder.Length() > 0) {
 				builder.Append(")");
@@ -200,7 +200,7 @@ namespace ceo190K {
 			}
 			foreach (ColumnInfo column in columns) {
 				string name = column.GetExtraInfo("other:internalcolumnname");
-				if (AL.fM(name) || name.IndexOf("EvdeFen.") == 0 || AL.tH(column.GetExtraInfo("other:isnavigation"), false)) continue;
+				if (AL.fM(name) || name.IndexOf("EvdeFen.") == 0 || AL.ParseBool(column.GetExtraInfo("other:isnavigation"), false)) continue;
 				name = name.Replace(".", "_").Replace("/", "_");
 				if (StringHelpers.EqualsIgnoreCase(name, column.GetColumnName())) continue;
 				name = name.ToLower();
@@ -239,7 +239,7 @@ namespace ceo190K {
 			if (!enabled) {
 				return false;
 			}
-			bool supportsExpand = AL.tH(connection.GetConnectionProperty("SupportsExpand"), true);
+			bool supportsExpand = AL.ParseBool(connection.GetConnectionProperty("SupportsExpand"), true);
 			foreach (ColumnInfo column in columns) {
 				if (AL.fM(column.GetExtraInfo("other:parententityset")) || !column.GetIsKey()) continue;
 				ODataColumn key = new ODataColumn(column);
@@ -268,7 +268,7 @@ namespace ceo190K {
 						query.SetLength(0);
 						break;
 					}
-					query.Append(query.Length() > 0 ? "&" : "").Append(response.nX("responseheader:name#" + r)).Append("=").Append(AL.ff(headerValue));
+					query.Append(query.Length() > 0 ? "&" : "").Append(response.nX("responseheader:name#" + r)).Append("=").Append(AL.EscapeUrl(headerValue));
 				}
 			}
 			if (query.Length() > 0) {

@@ -112,7 +112,7 @@ namespace ceo190K {
 	/// <summary>Reads a yes/no setting: true, yes, on or 1.</summary>
 	internal static class YesNoSetting {
 		public static bool E(string value) {
-			return AL.tH(value, false);
+			return AL.ParseBool(value, false);
 		}
 	}
 
@@ -251,11 +251,11 @@ namespace ceo190K {
 		/// <summary>The OAuth settings of an input item.</summary>
 		public static OAuthRequestSettings jk(OperationItem settings) {
 			OAuthRequestSettings oauth = new OAuthRequestSettings();
-			oauth.version = AL.tN(settings.nX("oauthversion"), AL.tN(settings.nX("version"), "2.0"));
-			oauth.token = AL.tN(settings.nX("oauthaccesstoken"), settings.nX("token"));
-			oauth.tokenSecret = AL.tN(settings.nX("oauthaccesstokensecret"), settings.nX("tokensecret"));
-			oauth.clientId = AL.tN(settings.nX("oauthclientid"), settings.nX("client_id"));
-			oauth.clientSecret = AL.tN(settings.nX("oauthclientsecret"), settings.nX("client_secret"));
+			oauth.version = AL.DefaultIfEmpty(settings.nX("oauthversion"), AL.DefaultIfEmpty(settings.nX("version"), "2.0"));
+			oauth.token = AL.DefaultIfEmpty(settings.nX("oauthaccesstoken"), settings.nX("token"));
+			oauth.tokenSecret = AL.DefaultIfEmpty(settings.nX("oauthaccesstokensecret"), settings.nX("tokensecret"));
+			oauth.clientId = AL.DefaultIfEmpty(settings.nX("oauthclientid"), settings.nX("client_id"));
+			oauth.clientSecret = AL.DefaultIfEmpty(settings.nX("oauthclientsecret"), settings.nX("client_secret"));
 			return oauth;
 		}
 
@@ -267,7 +267,7 @@ namespace ceo190K {
 		/// <summary>Takes a token the context holds when the settings gave none.</summary>
 		public void jN(OperationContext context) {
 			if (AL.fM(token)) {
-				token = AL.tN(context.nU("oauthaccesstoken"), context.nU("token"));
+				token = AL.DefaultIfEmpty(context.nU("oauthaccesstoken"), context.nU("token"));
 			}
 		}
 

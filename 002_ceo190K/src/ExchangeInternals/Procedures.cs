@@ -27,7 +27,7 @@ namespace ceo190K {
 					string xpath = column.GetExtraInfo("other:XPath");
 					xpath = AL.fM(xpath) ? ExchangeProcedureBase.N(base.c) + "/" + names[index] : xpath;
 					r.yh("fieldotherxpath#", xpath);
-					r.yh("fieldotherindex#", AL.tN(column.GetExtraInfo("other:FieldIndex"), ""));
+					r.yh("fieldotherindex#", AL.DefaultIfEmpty(column.GetExtraInfo("other:FieldIndex"), ""));
 					r.yh("fieldname#", names[index]);
 					r.yh("fieldvalue#", values[index]);
 				}

@@ -63,7 +63,7 @@ namespace ceo190K {
 			return value == null || value.Length == 0;
 		}
 		/// <summary>A text escaped for a URL (a query option's value).</summary>
-		public static string ff(string value) {
+		public static string EscapeUrl(string value) {
 			return Uri.EscapeDataString(value ?? "");
 		}
 		/// <summary>A number read from text (invariant culture), or the default when it is empty or no number.</summary>
@@ -74,10 +74,10 @@ namespace ceo190K {
 		public static bool EqualsIgnoreCase(string a, string b) {
 			return string.Equals(a, b, StringComparison.OrdinalIgnoreCase);
 		}
-		public static string tN(string value, string defaultValue) {
+		public static string DefaultIfEmpty(string value, string defaultValue) {
 			return fM(value) ? defaultValue : value;
 		}
-		public static bool tH(string value, bool defaultValue) {
+		public static bool ParseBool(string value, bool defaultValue) {
 			if (fM(value)) {
 				return defaultValue;
 			}
@@ -90,7 +90,7 @@ namespace ceo190K {
 			}
 			return defaultValue;
 		}
-		public static int tm(string value, int defaultValue) {
+		public static int ParseInt(string value, int defaultValue) {
 			int result;
 			if (!fM(value) && int.TryParse(value.Trim(), NumberStyles.Integer, CultureInfo.InvariantCulture, out result)) {
 				return result;
@@ -131,7 +131,7 @@ namespace ceo190K {
 			value = (value ?? "").Trim();
 			return trimSlash ? value.TrimEnd('/') : value;
 		}
-		public static string mb(string format, params object[] args) {
+		public static string Format(string format, params object[] args) {
 			return string.Format(CultureInfo.InvariantCulture, format, args);
 		}
 		/// <summary>The message of an error.</summary>

@@ -202,7 +202,7 @@ namespace ceo190K {
 			int position = -1;
 			int open = step.IndexOf('[');
 			if (open > 0 && step.EndsWith("]")) {
-				position = AL.tm(step.Substring(open + 1, step.Length - open - 2), -1);
+				position = AL.ParseInt(step.Substring(open + 1, step.Length - open - 2), -1);
 				step = step.Substring(0, open);
 			}
 			List<XmlElement> found = new List<XmlElement>();
@@ -314,7 +314,7 @@ namespace ceo190K {
 				int position = 0;
 				int open = step.IndexOf('[');
 				if (open > 0 && step.EndsWith("]")) {
-					position = AL.tm(step.Substring(open + 1, step.Length - open - 2), 0);
+					position = AL.ParseInt(step.Substring(open + 1, step.Length - open - 2), 0);
 					name = step.Substring(0, open);
 				}
 				List<Node> same = current.Children.FindAll(n => n.Name == name);

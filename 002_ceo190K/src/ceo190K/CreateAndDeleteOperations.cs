@@ -51,7 +51,7 @@ namespace ceo190K {
 				foldersXml,
 				impersonationHeader
 			};
-			request.r( AL.mb( template, values ) );
+			request.r( AL.Format( template, values ) );
 			response = "";
 			try {
 				try {
@@ -90,7 +90,7 @@ namespace ceo190K {
 					values = new string[ 1 ] {
 						"Folder"
 					};
-					folderIdPath = AL.mb( pathTemplate, values );
+					folderIdPath = AL.Format( pathTemplate, values );
 					mappings.Put( folderIdPath + "@Id", "FolderId" );
 					mappings.Put( folderIdPath + "@ChangeKey", "ChangeKey" );
 					output.P( mappings, folderIdPath, false );
@@ -227,13 +227,13 @@ namespace ceo190K {
 				string[] idValues = new string[ 1 ] {
 					folderId
 				};
-				folderXml = AL.mb( idTemplate, idValues );
+				folderXml = AL.Format( idTemplate, idValues );
 			} else {
 				string distinguishedTemplate = "<t:DistinguishedFolderId Id=\"{0}\"/>";
 				string[] idValues = new string[ 1 ] {
 					folderName
 				};
-				folderXml = AL.mb( distinguishedTemplate, idValues );
+				folderXml = AL.Format( distinguishedTemplate, idValues );
 			}
 			serverVersion = O.nU( "platform" ).Equals( "Exchange_Online" ) ? "Exchange2013_SP1" : O.nU( "platform" );
 			string impersonationHeader = this.Y( O.nU( "ImpersonationUser" ), O.nU( "ImpersonationType" ) );
@@ -261,7 +261,7 @@ namespace ceo190K {
 			// Placeholders {4} and {5} are the impersonation and time zone headers, and both sit
 			// inside soap:Header.
 			request.r(
-				AL.mb(
+				AL.Format(
 					"<soap:Envelope xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\"\r\n               xmlns:xsd=\"http://www.w3.org/2001/XMLSchema\"\r\n               xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"\r\n               xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\"\r\n               xmlns=\"http://schemas.microsoft.com/exchange/services/2006/messages\">\r\n  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{4}{5}  </soap:Header>\r\n  <soap:Body>\r\n    <CreateItem {1} >\r\n      <SavedItemFolderId>\r\n        {2}\r\n      </SavedItemFolderId>\r\n      <Items>\r\n        {3}\r\n      </Items>\r\n    </CreateItem>\r\n  </soap:Body>\r\n</soap:Envelope>",
 					new string[ 6 ] {
 						serverVersion,
@@ -305,7 +305,7 @@ namespace ceo190K {
 					string[] pathValues = new string[ 1 ] {
 						this.N( folderName )
 					};
-					itemIdPath = AL.mb( pathTemplate, pathValues );
+					itemIdPath = AL.Format( pathTemplate, pathValues );
 					mappings.Put( itemIdPath + "@Id", "ItemId" );
 					mappings.Put( itemIdPath + "@ChangeKey", "ChangeKey" );
 					output.P( mappings, itemIdPath, false );
@@ -487,7 +487,7 @@ namespace ceo190K {
 				m.xT( "UsePlatformHTTPClient=true" );
 			}
 			// The delete type defaults to HardDelete when none is given.
-			deleteType = AL.tN( O.nU( "deletetype" ), "HardDelete" );
+			deleteType = AL.DefaultIfEmpty( O.nU( "deletetype" ), "HardDelete" );
 			folderName = O.nU( "foldername" );
 			folderId = O.nU( "folderid" );
 			serverVersion = O.nU( "platform" ).Equals( "Exchange_Online" ) ? "Exchange2013_SP1" : O.nU( "platform" );
@@ -502,7 +502,7 @@ namespace ceo190K {
 			// above.
 			request = new HttpExchange( m );
 			request.r(
-				AL.mb(
+				AL.Format(
 					"<?xml version=\"1.0\" encoding=\"utf-8\"?><soap:Envelope xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"               xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\"               xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\">  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{3}  </soap:Header>\r\n  <soap:Body>    <m:DeleteFolder DeleteType=\"{1}\" >      <m:FolderIds>        <t:FolderId Id=\"{2}\"/>      </m:FolderIds>    </m:DeleteFolder>  </soap:Body></soap:Envelope>",
 					new string[ 4 ] {
 						serverVersion,

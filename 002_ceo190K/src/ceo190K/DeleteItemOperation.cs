@@ -10,7 +10,7 @@ namespace ceo190K {
                 AL.mz(context, null);
                 m.xT("UsePlatformHTTPClient=true");
             }
-            string deleteType = AL.tN(O.nU("deletetype"), "HardDelete");
+            string deleteType = AL.DefaultIfEmpty(O.nU("deletetype"), "HardDelete");
             string folderName = O.nU("foldername");
             // The item id and change key are XML-escaped because they are placed inside attribute
             // values of the SOAP body built by plain string formatting.
@@ -34,7 +34,7 @@ namespace ceo190K {
             // Placeholders: {0} version, {1} DeleteItem attributes, {2} item id, {3} change key,
             // {4} impersonation header, which is inserted raw into the SOAP header.
             string requestTemplate = "<?xml version=\"1.0\" encoding=\"utf-8\"?><soap:Envelope xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"               xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\"               xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\">  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{4}  </soap:Header>\r\n  <soap:Body>    <m:DeleteItem {1}>      <m:ItemIds>        <t:ItemId Id=\"{2}\" ChangeKey=\"{3}\" />      </m:ItemIds>    </m:DeleteItem>  </soap:Body></soap:Envelope>";
-            request.r(AL.mb(requestTemplate, new string[] { platform, deleteAttributes, itemId, itemChangeKey, impersonationHeader }));
+            request.r(AL.Format(requestTemplate, new string[] { platform, deleteAttributes, itemId, itemChangeKey, impersonationHeader }));
             string response = "";
             try {
                 try {

@@ -59,7 +59,7 @@ namespace ceo190K
                     String k = (String)navpath[i];
                     if (vsrq.Equals("*"))
                     {
-                        b += AL.mb("        <t:DistinguishedFolderId Id=\"{0}\"/>\r\n", k);
+                        b += AL.Format("        <t:DistinguishedFolderId Id=\"{0}\"/>\r\n", k);
                     }
                     else
                     {
@@ -77,7 +77,7 @@ namespace ceo190K
                                 }
                                 else
                                 {
-                                    b += AL.mb("        <t:DistinguishedFolderId Id=\"{0}\"/>\r\n", i2);
+                                    b += AL.Format("        <t:DistinguishedFolderId Id=\"{0}\"/>\r\n", i2);
                                 }
                                 break;
                             }
@@ -92,7 +92,7 @@ namespace ceo190K
                 for (int k = 0; k < navpath.Length; k++)
                 {
                     String newp = (String)navpath[k];
-                    b += AL.mb("        <t:FolderId Id=\"{0}\"/>\r\n", newp);
+                    b += AL.Format("        <t:FolderId Id=\"{0}\"/>\r\n", newp);
                 }
             }
             return b;
@@ -103,7 +103,7 @@ namespace ceo190K
         private String GetConnectionId(OperationContext OXa)
         {
             String o = null;
-            if (AL.tH(OXa.nU(""), false))
+            if (AL.ParseBool(OXa.nU(""), false))
             {
                 o = OXa.nU("connectionid");
             }
@@ -116,7 +116,7 @@ namespace ceo190K
         {
             if (!AL.fM(ImpUser))
             {
-                return AL.mb("    <t:ExchangeImpersonation>\r\n      <t:ConnectingSID>\r\n        <t:{0}>{1}</t:{0}>\r\n      </t:ConnectingSID>\r\n    </t:ExchangeImpersonation>\r\n", ImpType, ImpUser);
+                return AL.Format("    <t:ExchangeImpersonation>\r\n      <t:ConnectingSID>\r\n        <t:{0}>{1}</t:{0}>\r\n      </t:ConnectingSID>\r\n    </t:ExchangeImpersonation>\r\n", ImpType, ImpUser);
             }
             return "";
         }
@@ -126,7 +126,7 @@ namespace ceo190K
         /// </summary>
         protected internal String K()
         {
-            String a = AL.tN(this.O.nU("traversal"), "Shallow");
+            String a = AL.DefaultIfEmpty(this.O.nU("traversal"), "Shallow");
             if (!a.Equals("Shallow") && !a.Equals("Deep") && !a.Equals("SoftDeleted"))
             {
                 throw new OperationException("ExchangeError", "Traversal must be be one of [\"Shallow\", \"Deep\", \"SoftDeleted\"].");
@@ -153,16 +153,16 @@ namespace ceo190K
                     {
                         if (AL.fM(properties.Un("fieldindex", i)))
                         {
-                            if (b.IndexOf(AL.mb(fielduri, properties.Un("fielduri", i))) < 0)
+                            if (b.IndexOf(AL.Format(fielduri, properties.Un("fielduri", i))) < 0)
                             {
-                                b += AL.mb(fielduri, properties.Un("fielduri", i));
+                                b += AL.Format(fielduri, properties.Un("fielduri", i));
                             }
                         }
                         else
                         {
-                            if (b.IndexOf(AL.mb(fieldindex, new String[] { properties.Un("fielduri", i), properties.Un("fieldindex", i) })) < 0)
+                            if (b.IndexOf(AL.Format(fieldindex, new String[] { properties.Un("fielduri", i), properties.Un("fieldindex", i) })) < 0)
                             {
-                                b += AL.mb(fieldindex, new String[] { properties.Un("fielduri", i), properties.Un("fieldindex", i) });
+                                b += AL.Format(fieldindex, new String[] { properties.Un("fielduri", i), properties.Un("fieldindex", i) });
                             }
                         }
                     }

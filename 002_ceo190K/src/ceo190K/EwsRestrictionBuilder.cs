@@ -301,7 +301,7 @@ namespace ceo190K
 							text3 = sqlColumn.GetValueExpr().Evaluate().GetOriginalValue().ToString();
 							if (sqlColumn.GetValueExpr().Evaluate().GetValueType() == SqlValueType.BOOLEAN || this.cache.r(serverValue).GetDataType() == 3)
 							{
-								text3 = (AL.tH(text3, false) ? "true" : "false");
+								text3 = (AL.ParseBool(text3, false) ? "true" : "false");
 							}
 						}
 						catch (Exception)
@@ -618,7 +618,7 @@ namespace ceo190K
 														result = false;
 														return result;
 													}
-													throw new OperationException("Exchange Error", AL.mb("Unsupported comparison: {0}", new string[]
+													throw new OperationException("Exchange Error", AL.Format("Unsupported comparison: {0}", new string[]
 													{
 														value
 													}));

@@ -37,7 +37,7 @@ namespace ceo190K
 
         protected internal override String yq()
         {
-            return AL.tN(GetConnection().GetConnectionProperty("schema"), "ews").ToLower();
+            return AL.DefaultIfEmpty(GetConnection().GetConnectionProperty("schema"), "ews").ToLower();
         }
     }
 }

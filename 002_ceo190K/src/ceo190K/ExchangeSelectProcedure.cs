@@ -70,10 +70,10 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     string parentfolderid="";
     
     //cache the content setting
-    includeContent=AL.tH(y.GetConnectionProperty("IncludeContent"),false) && !StringHelpers.EqualsIgnoreCase(base.c,"Folders") && !StringHelpers.EqualsIgnoreCase(base.c,"Calendar_OptionalAttendees") && !StringHelpers.EqualsIgnoreCase(base.c,"Calendar_RequiredAttendees");
+    includeContent=AL.ParseBool(y.GetConnectionProperty("IncludeContent"),false) && !StringHelpers.EqualsIgnoreCase(base.c,"Folders") && !StringHelpers.EqualsIgnoreCase(base.c,"Calendar_OptionalAttendees") && !StringHelpers.EqualsIgnoreCase(base.c,"Calendar_RequiredAttendees");
     
     //people seem to think that you cannot retrieve a folder or contact if you use get object - so we have to work this out.
-    useCalendarView=AL.tH(r.nX("UseCalendarView"),false);
+    useCalendarView=AL.ParseBool(r.nX("UseCalendarView"),false);
 
     // The calendar view fixes its own range, so any WHERE-derived filter is dropped here.
     if(useCalendarView){
@@ -134,11 +134,11 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     //build the cell names and values that are required
     foreach(ColumnInfo column in djh.A()){
       string val_column=column.GetColumnName();
-      string val_xpath=AL.tN(column.GetExtraInfo("other:xPath"),"");
-      string val_uri=AL.tN(column.GetExtraInfo("other:fielduri"),"");
-      string val_index=AL.tN(column.GetExtraInfo("other:fieldindex"),"");
-      string val_operation=AL.tN(column.GetExtraInfo("other:operation"),"");
-      string val_folders=AL.tN(column.GetExtraInfo("other:fieldfolders"),"");
+      string val_xpath=AL.DefaultIfEmpty(column.GetExtraInfo("other:xPath"),"");
+      string val_uri=AL.DefaultIfEmpty(column.GetExtraInfo("other:fielduri"),"");
+      string val_index=AL.DefaultIfEmpty(column.GetExtraInfo("other:fieldindex"),"");
+      string val_operation=AL.DefaultIfEmpty(column.GetExtraInfo("other:operation"),"");
+      string val_folders=AL.DefaultIfEmpty(column.GetExtraInfo("other:fieldfolders"),"");
       
       // A column with no xPath defaults to "<table element>/<column name>".
       val_xpath=AL.fM(val_xpath)?ExchangeProcedureBase.N(base.c)+"/"+val_column:val_xpath;
@@ -242,15 +242,15 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
       // rows@next has the form "total|rowIndex|includesLast[|page]". It is produced by u() or L()
       // on the previous pass and drives the resume here.
       string[] next=AL.OE(context.nU("rows@next"),false,'|');
-      nextpage=AL.tm(next[0], -1);
+      nextpage=AL.ParseInt(next[0], -1);
       
       //do not allow the next page to exceed the limit specified
       if(nextpage>0 && nextpage<limit){
         limit=nextpage;
       }
       
-      rowIndex=AL.tm(next[1], -1);
-      NextPageAlreadySpecified=AL.tH(next[2],operation.Equals(getItemOperation));
+      rowIndex=AL.ParseInt(next[1], -1);
+      NextPageAlreadySpecified=AL.ParseBool(next[2],operation.Equals(getItemOperation));
       r.yh("nextpage", rowIndex+"");
       
       if(includeContent && next.Length>3){//we only have this information where we lie on the services to do it so a findfolders op
@@ -510,7 +510,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
       //cut off the tags suffix and save the remaining string - convert to a base index
       int rows = 0;
       if(AL.QJ(StringHelpers.Substring(keyValue,keyValue.Length - 1))){
-        rows=AL.tm(StringHelpers.Substring(keyValue,keyValue.Length-1),0) - 1;
+        rows=AL.ParseInt(StringHelpers.Substring(keyValue,keyValue.Length-1),0) - 1;
       }
       
       key=name+"["+rows+"]";
@@ -544,7 +544,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
       name=name.Replace("@key","");    
       int index=0;
       if(AL.QJ(StringHelpers.Substring(name,name.LastIndexOf('_')).Replace("_",""))){
-        index=AL.tm(StringHelpers.Substring(name,name.LastIndexOf('_')).Replace("_",""),0);
+        index=AL.ParseInt(StringHelpers.Substring(name,name.LastIndexOf('_')).Replace("_",""),0);
 		    name=StringHelpers.Substring(name,0,name.LastIndexOf("_"));
       }
       // Indexed values are stored one-based: a suffix of _0 reads "name#1".
@@ -580,7 +580,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 		OperationItem[] results=context.Ug(new FindItemOperation(),request);
     
     totalItemsInView=AL.Mr(results[0].nX("totalitemsinview"));
-    includesLastItemInRange=AL.tH(results[0].nX("includeslastiteminrange"),true);
+    includesLastItemInRange=AL.ParseBool(results[0].nX("includeslastiteminrange"),true);
     
     TextBuilder ids=new TextBuilder();
     string idColumn="itemid@id";

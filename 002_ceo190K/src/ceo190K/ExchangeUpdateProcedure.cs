@@ -49,7 +49,7 @@ internal class ExchangeUpdateProcedure:ExchangeProcedureBase, IOperation,IItemSi
 	      }
 	      xpath=AL.fM(xpath)?ExchangeProcedureBase.N(base.c)+"/"+names[index]:xpath;
 		    r.yh("fieldotherxpath#",xpath);
-		    r.yh("fieldotherindex#",AL.tN(column.GetExtraInfo("other:FieldIndex"),""));
+		    r.yh("fieldotherindex#",AL.DefaultIfEmpty(column.GetExtraInfo("other:FieldIndex"),""));
 		    r.yh("fieldotheruri#",column.GetExtraInfo("other:FieldURI"));
         r.yh("fieldname#",names[index]);
         r.yh("fieldvalue#",values[index]);

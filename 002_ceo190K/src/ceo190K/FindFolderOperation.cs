@@ -29,29 +29,29 @@ namespace ceo190K {
             string platform = O.nU("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : O.nU("platform");
             string filter = O.nU("filter");
             string restriction = "";
-            string sortOrder = AL.tN(O.nU("sortorder"), "");
+            string sortOrder = AL.DefaultIfEmpty(O.nU("sortorder"), "");
             string impersonationHeader = this.Y(O.nU("ImpersonationUser"), O.nU("ImpersonationType"));
             // A page size of -1 or 0 leaves out MaxEntriesReturned, which means no limit.
             // "nextpage" is the numeric offset of the next page, starting at 0.
-            int pageSize = AL.tm(O.nU("pagesize"), -1);
-            int offset = AL.tm(O.nU("nextpage"), 0);
+            int pageSize = AL.ParseInt(O.nU("pagesize"), -1);
+            int offset = AL.ParseInt(O.nU("nextpage"), 0);
             string additionalProperties = Q(O);
             // The additional properties are wrapped only when some exist, so an empty FolderShape
             // keeps just its BaseShape.
             if (!AL.fM(additionalProperties)) {
-                additionalProperties = AL.mb("        <t:AdditionalProperties>\r\n{0}        </t:AdditionalProperties>\r\n", new string[] { additionalProperties });
+                additionalProperties = AL.Format("        <t:AdditionalProperties>\r\n{0}        </t:AdditionalProperties>\r\n", new string[] { additionalProperties });
             }
             if (!AL.fM(filter)) {
                 // The filter text is inserted unescaped as the body of Restriction, so it must
                 // already be valid EWS restriction XML.
-                restriction = AL.mb("      <m:Restriction>{0}</m:Restriction>\r\n", new string[] { filter });
+                restriction = AL.Format("      <m:Restriction>{0}</m:Restriction>\r\n", new string[] { filter });
             }
             string pagingView = this.BuildPagingView(offset, pageSize);
             HttpExchange request = new HttpExchange(m);
             // Slot order: {4} paging view, {5} restriction, {6} sort order. This follows the
             // element order inside FindFolder, so a slot must not be moved without its element.
             string requestTemplate = "<?xml version=\"1.0\" encoding=\"utf-8\"?>\r\n<soap:Envelope xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"\r\n  xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\"\r\n  xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\">\r\n  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{8}  </soap:Header>\r\n  <soap:Body>\r\n    <m:FindFolder Traversal=\"{1}\" >\r\n      <m:FolderShape>\r\n        <t:BaseShape>{2}</t:BaseShape>\r\n{3}      </m:FolderShape>\r\n{4}{5}{6}      <m:ParentFolderIds>\r\n{7}      </m:ParentFolderIds>\r\n    </m:FindFolder>\r\n  </soap:Body>\r\n</soap:Envelope>";
-            request.r(AL.mb(requestTemplate, new string[] { platform, traversal, baseShape, additionalProperties, pagingView, restriction, sortOrder, parentFolderIds, impersonationHeader }));
+            request.r(AL.Format(requestTemplate, new string[] { platform, traversal, baseShape, additionalProperties, pagingView, restriction, sortOrder, parentFolderIds, impersonationHeader }));
             string response = "";
             try {
                 try {
@@ -136,7 +136,7 @@ namespace ceo190K {
                 maxEntries = "MaxEntriesReturned=\"" + pageSize + "\" ";
             }
             string viewTemplate = "      <m:IndexedPageFolderView {0}BasePoint=\"Beginning\" Offset=\"" + offset + "\"/>\r\n";
-            return AL.mb(viewTemplate, new string[] { maxEntries });
+            return AL.Format(viewTemplate, new string[] { maxEntries });
         }
         public string c() {
             return this.GetInfo();

@@ -47,7 +47,7 @@ namespace ceo190K  {
 			sortOrder = O.nU("sortorder");
 			additionalProperties = "";
 			restriction = "";
-			sortOrderXml = AL.tN(O.nU("sortorder"), "");
+			sortOrderXml = AL.DefaultIfEmpty(O.nU("sortorder"), "");
 			pagingView = "";
 			
 			// ParentFolderId is more specific than FolderName, so we should prefer ParentFolderId if specified
@@ -68,23 +68,23 @@ namespace ceo190K  {
 			impersonation = this.Y(O.nU("ImpersonationUser"), O.nU("ImpersonationType"));
 			// A missing page size or limit becomes -1, which the view builders treat as no
 			// MaxEntriesReturned attribute.
-			pageSize = AL.tm(O.nU("pagesize"), -1);
-			limit = AL.tm(O.nU("limit"), -1);
+			pageSize = AL.ParseInt(O.nU("pagesize"), -1);
+			limit = AL.ParseInt(O.nU("limit"), -1);
 			// The page offset starts at 0 when nextpage is not given, so the first request reads
 			// from the beginning.
-			nextPage = AL.tm(O.nU("nextpage"), 0);
+			nextPage = AL.ParseInt(O.nU("nextpage"), 0);
 			additionalProperties = Q(O);
 			if (!AL.fM(additionalProperties)) {
 				// The block stays empty when no extra fields are requested, so the {3} slot of the
 				// envelope adds nothing to ItemShape.
-				additionalProperties = AL.mb("        <t:AdditionalProperties>\r\n{0}        </t:AdditionalProperties>\r\n", new String[] {additionalProperties});
+				additionalProperties = AL.Format("        <t:AdditionalProperties>\r\n{0}        </t:AdditionalProperties>\r\n", new String[] {additionalProperties});
 			}
 			if (!AL.fM(filter)) {
-				restriction = AL.mb("      <m:Restriction>{0}</m:Restriction>\r\n", new String[] {filter});
+				restriction = AL.Format("      <m:Restriction>{0}</m:Restriction>\r\n", new String[] {filter});
 			}
 			// A calendar view is used only for the folder named "calendar" with UseCalendarView
 			// set; otherwise the search uses indexed paging.
-			if (folderName.ToLower().Equals("calendar") && AL.tH(O.nU("UseCalendarView"), false)) {
+			if (folderName.ToLower().Equals("calendar") && AL.ParseBool(O.nU("UseCalendarView"), false)) {
 				pagingView = BuildCalendarView(limit, O.nU("CalendarStartValue"), O.nU("CalendarEndValue"));
 
 				// Calendar Items do not allow Restriction
@@ -99,7 +99,7 @@ namespace ceo190K  {
 			request = new HttpExchange(m);
 			// Slot order matters: {4} view, {5} restriction and {6} sort order come before
 			// ParentFolderIds, and {8} impersonation goes inside the SOAP header.
-			request.r(AL.mb("<?xml version=\"1.0\" encoding=\"utf-8\"?>\r\n<soap:Envelope xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"\r\n               xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\"\r\n               xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\"\r\n               xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\">\r\n  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{8}  </soap:Header>\r\n  <soap:Body>\r\n    <m:FindItem Traversal=\"{1}\">\r\n      <m:ItemShape>\r\n        <t:BaseShape>{2}</t:BaseShape>\r\n{3}      </m:ItemShape>\r\n{4}{5}{6}      <m:ParentFolderIds>\r\n{7}      </m:ParentFolderIds>\r\n    </m:FindItem>\r\n  </soap:Body>\r\n</soap:Envelope>", new String[] {serverVersion, traversal, baseShape, additionalProperties, pagingView, restriction, sortOrderXml, folderIds, impersonation}));
+			request.r(AL.Format("<?xml version=\"1.0\" encoding=\"utf-8\"?>\r\n<soap:Envelope xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"\r\n               xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\"\r\n               xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\"\r\n               xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\">\r\n  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{8}  </soap:Header>\r\n  <soap:Body>\r\n    <m:FindItem Traversal=\"{1}\">\r\n      <m:ItemShape>\r\n        <t:BaseShape>{2}</t:BaseShape>\r\n{3}      </m:ItemShape>\r\n{4}{5}{6}      <m:ParentFolderIds>\r\n{7}      </m:ParentFolderIds>\r\n    </m:FindItem>\r\n  </soap:Body>\r\n</soap:Envelope>", new String[] {serverVersion, traversal, baseShape, additionalProperties, pagingView, restriction, sortOrderXml, folderIds, impersonation}));
 
 			response = "";
 			try {
@@ -209,7 +209,7 @@ namespace ceo190K  {
 			catch (System.Exception) {
 				throw new OperationException("", "Error parsing date values.");
 			}
-			view = AL.mb(format, new String[] {maxEntriesAttribute, startValue, endValue});
+			view = AL.Format(format, new String[] {maxEntriesAttribute, startValue, endValue});
 			return view;
 		}
 		
@@ -226,7 +226,7 @@ namespace ceo190K  {
 			}
 			
 			format = "      <m:IndexedPageItemView {0}Offset=\"" + offset + "\" BasePoint=\"Beginning\"/>\r\n";
-			view = AL.mb(format, new String[] {maxEntriesAttribute});
+			view = AL.Format(format, new String[] {maxEntriesAttribute});
 			result = view;
 			return result;
 		}

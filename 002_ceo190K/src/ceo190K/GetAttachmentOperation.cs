@@ -20,12 +20,12 @@ namespace ceo190K  {
 			string[] ids;
 			string idXml = "";
 			string attachmentIdsXml;
-			bool includeMimeContent = AL.tH(O.nU("IncludeMimeContent"), false);
+			bool includeMimeContent = AL.ParseBool(O.nU("IncludeMimeContent"), false);
 			string bodyType = O.nU("BodyType");
 			string attachmentShape = "";
 			string attachmentFolder = O.nU("AttachmentFolder");
 			// Overwrite is true unless set otherwise, so existing files are replaced by default.
-			bool overwrite = AL.tH(O.nU("Overwrite"), true);
+			bool overwrite = AL.ParseBool(O.nU("Overwrite"), true);
 			HttpExchange request;
 			string response, contentType;
 
@@ -50,12 +50,12 @@ namespace ceo190K  {
 			// The AttachmentShape element is sent only when MIME content or a body type is asked
 			// for; otherwise the server's default shape is used.
 			if (includeMimeContent || !AL.fM(bodyType)) {
-				attachmentShape = AL.mb("<AttachmentShape>\r\n  <IncludeMimeContent>{0}</IncludeMimeContent>\r\n  <BodyType>{1}</BodyType>\r\n</AttachmentShape>\r\n", new String[] {"" + includeMimeContent, this.GetBodyType(bodyType)});
+				attachmentShape = AL.Format("<AttachmentShape>\r\n  <IncludeMimeContent>{0}</IncludeMimeContent>\r\n  <BodyType>{1}</BodyType>\r\n</AttachmentShape>\r\n", new String[] {"" + includeMimeContent, this.GetBodyType(bodyType)});
 			}
 			
 			// Build our SOAP Request XML
 			request = new HttpExchange(m);
-			request.r(AL.mb("<?xml version=\"1.0\" encoding=\"utf-8\"?>\r\n<soap:Envelope xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\"\r\nxmlns:xsd=\"http://www.w3.org/2001/XMLSchema\"\r\nxmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"\r\nxmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\">\r\n  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{3}  </soap:Header>\r\n  <soap:Body>\r\n    <GetAttachment xmlns=\"http://schemas.microsoft.com/exchange/services/2006/messages\"\r\n    xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\">\r\n      {1}      {2}    </GetAttachment>\r\n  </soap:Body>\r\n</soap:Envelope>", new String[] {serverVersion, attachmentIdsXml, attachmentShape, impersonation}));
+			request.r(AL.Format("<?xml version=\"1.0\" encoding=\"utf-8\"?>\r\n<soap:Envelope xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\"\r\nxmlns:xsd=\"http://www.w3.org/2001/XMLSchema\"\r\nxmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"\r\nxmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\">\r\n  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{3}  </soap:Header>\r\n  <soap:Body>\r\n    <GetAttachment xmlns=\"http://schemas.microsoft.com/exchange/services/2006/messages\"\r\n    xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\">\r\n      {1}      {2}    </GetAttachment>\r\n  </soap:Body>\r\n</soap:Envelope>", new String[] {serverVersion, attachmentIdsXml, attachmentShape, impersonation}));
 			
 			response = "";
 			try {

@@ -43,7 +43,7 @@ namespace ceo190K
          includeMimeContent = (!AL.fM(O.nU("includemimecontent")))
                      ? O.nU("includemimecontent")
                      : "true";
-         bodyType = AL.tN(O.nU("bodytype"), "Best");
+         bodyType = AL.DefaultIfEmpty(O.nU("bodytype"), "Best");
          isFilterHtmlContent = "true";
          is2010 = "true";
          // Exchange_Online is not sent as a version string of its own; it is mapped to
@@ -69,7 +69,7 @@ namespace ceo190K
 
             if (!AL.fM(AdditionalProperties))
             {
-               AdditionalProperties = AL.mb(@"        <t:AdditionalProperties>
+               AdditionalProperties = AL.Format(@"        <t:AdditionalProperties>
 {0}        </t:AdditionalProperties>
 ", new string[] { AdditionalProperties });
             }
@@ -95,7 +95,7 @@ namespace ceo190K
          if (!(platform.Contains("2007")))
          {
 
-            var_IN.r(AL.mb(
+            var_IN.r(AL.Format(
 @"<?xml version=""1.0"" encoding=""utf-8""?>
 <soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""
                xmlns:t=""http://schemas.microsoft.com/exchange/services/2006/types""
@@ -122,7 +122,7 @@ namespace ceo190K
          else
          {
             // Exchange 2007 does not support FilterHtmlContent and ConvertHtmlCodePageToUTF8
-            var_IN.r(AL.mb(
+            var_IN.r(AL.Format(
 @"<?xml version=""1.0"" encoding=""utf-8""?>
 <soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""
                xmlns:t=""http://schemas.microsoft.com/exchange/services/2006/types""
@@ -166,7 +166,7 @@ namespace ceo190K
 
             // For the attendee lookup the raw response is handed back to the caller in the
             // "response" attribute, and no rows are parsed here.
-            if (AL.tH(O.nU("isAttendeesTable"), false))
+            if (AL.ParseBool(O.nU("isAttendeesTable"), false))
             {
                O.Ul("response", fullResponse);
 
@@ -344,7 +344,7 @@ namespace ceo190K
 
             for (int i = 0; i < ItemIds.Length; i++)
             {
-               Result+= AL.mb(@"        <t:ItemId Id=""{0}"" />
+               Result+= AL.Format(@"        <t:ItemId Id=""{0}"" />
 ", new string[] { ItemIds[i] });
 
             }

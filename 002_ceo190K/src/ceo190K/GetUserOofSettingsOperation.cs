@@ -36,7 +36,7 @@ namespace ceo190K
 
             HttpExchange var_IN = new HttpExchange(m);
 
-            var_IN.r(AL.mb(@"<?xml version=""1.0"" encoding=""utf-8""?>
+            var_IN.r(AL.Format(@"<?xml version=""1.0"" encoding=""utf-8""?>
 <soap:Envelope xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"" 
                xmlns:xsd=""http://www.w3.org/2001/XMLSchema"" 
                xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""

@@ -229,7 +229,7 @@ namespace ceo190K {
         }
       } else if (djw != null &&
         AL.fM(QueryHelpers.Tv(djv.GetSelect().GetCriteria(),djw.GetColumnName())) == true &&
-        AL.tH(i.GetExtraInfo("other:requiredReferenceId"), false)) {
+        AL.ParseBool(i.GetExtraInfo("other:requiredReferenceId"), false)) {
         throw GraphResources.K("500", "Column {0} is required", djw.GetColumnName());
       } else {
         result = dju.ToLower();
@@ -412,7 +412,7 @@ namespace ceo190K {
           } else if (qm.i != null && qm.i.Length > 0) {
             sb.Append("Select * From Dummy WHERE {0}.{1} IN (");
             for (int index = 0; index < qm.i.Length; index++) {
-              sb.Append((index == 0 ? "" : ",")).Append("'" + AL.tN(qm.i[index], "").Replace("'", "''").Replace("{", "{{").Replace("}", "}}") + "'");
+              sb.Append((index == 0 ? "" : ",")).Append("'" + AL.DefaultIfEmpty(qm.i[index], "").Replace("'", "''").Replace("{", "{{").Replace("}", "}}") + "'");
 
             }
             sb.Append(")");
@@ -421,7 +421,7 @@ namespace ceo190K {
               "Select * From Dummy WHERE {0}.{1} IN (SELECT {2}.{3} FROM {2} {4})");
           }
 
-          string sql = AL.mb(sb.ToString(), alias, qm.K, qm.x, qm.r, AL.tN(qm.S, ""));
+          string sql = AL.Format(sb.ToString(), alias, qm.K, qm.x, qm.r, AL.DefaultIfEmpty(qm.S, ""));
 
           EvdeFen.Sql.SqlParser selp = EvdeFen.Sql.SqlParser.Parse(sql);
 
@@ -476,7 +476,7 @@ namespace ceo190K {
       return comparison == EvdeFen.Sql.ComparisonType.EQUAL || comparison == EvdeFen.Sql.ComparisonType.IN;
     }
     private bool IsFilteredFor(string alias, string columnName) {
-      ColumnCondition theColumn = dke.Get(AL.tN(columnName, "").ToLower());
+      ColumnCondition theColumn = dke.Get(AL.DefaultIfEmpty(columnName, "").ToLower());
       bool theResult;
 
       if (theColumn == null) {
@@ -554,9 +554,9 @@ namespace ceo190K {
         }
       }
 
-      bool c1 = !dependencyAdded && AL.tH(column.GetExtraInfo("other:reflectvalue"), false);
+      bool c1 = !dependencyAdded && AL.ParseBool(column.GetExtraInfo("other:reflectvalue"), false);
       bool c2 = (queryStatement.GetColumns(column.GetColumnName(), column.GetColumnAlias()).Size() != 0);
-      bool c3 = AL.tH(connection.GetConnectionProperty("alwaysrequesttabledependencies"), false);
+      bool c3 = AL.ParseBool(connection.GetConnectionProperty("alwaysrequesttabledependencies"), false);
       return column != null && c1 && (c2 || c3) && gv;
     }
     public void Q(DependencyFilterDataAccess.TableDependency reference) {
@@ -569,7 +569,7 @@ namespace ceo190K {
           string value = AL.fM(connection.GetConnectionProperty(property))
             ? QueryHelpers.Tv(statement.GetCriteria(), property) : connection.GetConnectionProperty(property);
 
-          reference.S = "WHERE " + property + "='" + AL.tN(value, "").Replace("'", "''") + "'";
+          reference.S = "WHERE " + property + "='" + AL.DefaultIfEmpty(value, "").Replace("'", "''") + "'";
 
           break;
         }
@@ -758,7 +758,7 @@ namespace ceo190K {
     public override void gs() {
       string url = w.nX("url");
       string Comment = w.nX("Comment");
-      bool toAll = AL.tH(w.nX("toAll"), false);
+      bool toAll = AL.ParseBool(w.nX("toAll"), false);
       string MessageId = w.nX("MessageId");
       string json = "{\"comment\":\"" + EscapeJson(Comment) + "\"}";
       
@@ -789,7 +789,7 @@ namespace ceo190K {
       string url = w.nX("url");
       string responseType = w.nX("ResponseType");
       string eventId = w.nX("EventId");
-      bool sendResponse = AL.tH(w.nX("SendResponse"), true);
+      bool sendResponse = AL.ParseBool(w.nX("SendResponse"), true);
       string comment = w.nX("Comment");
 
       if (AL.fM(eventId)) {

@@ -18,7 +18,7 @@ namespace ceo190K
             String x = w.nX("url");
             /// Build JSON to send email
             String idv = w.nX("Id");
-            String AttachmentsJSONv = AL.tN(w.nX("Attachments"), "");
+            String AttachmentsJSONv = AL.DefaultIfEmpty(w.nX("Attachments"), "");
             Boolean fe = AL.fM(w.nX("FileName"));
             if (!fe)
             {

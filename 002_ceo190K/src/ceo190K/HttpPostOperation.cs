@@ -89,7 +89,7 @@ namespace ceo190K {
 								body.Append(AL.fO(value));
 							}
 							else {
-								body.Append(AL.ff(value));
+								body.Append(AL.EscapeUrl(value));
 							}
 						}
 					}
@@ -124,7 +124,7 @@ namespace ceo190K {
 							body.Append(AL.fO(postData));
 						}
 						else {
-							body.Append(AL.ff(postData));
+							body.Append(AL.EscapeUrl(postData));
 						}
 					}
 					else {
@@ -168,7 +168,7 @@ namespace ceo190K {
 			context.Uw(method + " to " + context.nU("url"), content);
 		}
 		private static string GuessContentType(string path) {
-			string extension = AL.MP(AL.tN(AL.MM(path), ""));
+			string extension = AL.MP(AL.DefaultIfEmpty(AL.MM(path), ""));
 			string type;
 			bool check = !extension.Equals(".txt");
 			if (!check) {

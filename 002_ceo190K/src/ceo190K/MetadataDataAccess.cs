@@ -339,7 +339,7 @@ namespace ceo190K {
 			string tableName = null;
 			string schemaName = null;
 			bool includePseudoColumns = false;
-			includePseudoColumns = AL.tH(this.GetCriteriaValue(select, "IsPseudoColumn", parameters), false);
+			includePseudoColumns = AL.ParseBool(this.GetCriteriaValue(select, "IsPseudoColumn", parameters), false);
 			string catalogName = this.GetCriteriaValue(select, "CatalogName", parameters);
 			// Patterns are read with pattern matching on. When no pattern is found, the plain
 			// criteria value for the same column is used below instead.
@@ -428,7 +428,7 @@ namespace ceo190K {
 									if (condition)
 									{
 										string isKeyValue = this.GetCriteriaValue(select, "IsKey", parameters);
-										bool isKey = AL.tH(isKeyValue, false);
+										bool isKey = AL.ParseBool(isKeyValue, false);
 										// Mode 3 keeps only key columns and loads them through the
 										// key path. Mode 1 loads through the general path with the
 										// options set in GetColumnRows.
@@ -440,7 +440,7 @@ namespace ceo190K {
 										if (condition)
 										{
 											string isKeyValue = this.GetCriteriaValue(select, "IsKey", parameters);
-											bool isKey = AL.tH(isKeyValue, false);
+											bool isKey = AL.ParseBool(isKeyValue, false);
 											rows = this.GetColumnRows(catalogName, schemaName, tableName, columnName, isKey ? 3 : 1, includePseudoColumns, customViewColumns);
 										}
 										else
@@ -482,7 +482,7 @@ namespace ceo190K {
 														if (condition)
 														{
 															string isForeignKeyValue = this.GetCriteriaValue(select, "IsForeignKey", parameters);
-															bool isForeignKey = AL.tH(isForeignKeyValue, false);
+															bool isForeignKey = AL.ParseBool(isForeignKeyValue, false);
 															// 2 returns primary-key rows followed by imported
 															// foreign keys, 3 returns primary keys only and 4
 															// returns foreign keys only. IsForeignKey is checked
@@ -492,7 +492,7 @@ namespace ceo190K {
 															if (condition)
 															{
 																string isKeyValue = this.GetCriteriaValue(select, "IsKey", parameters);
-																bool isKey = AL.tH(isKeyValue, false);
+																bool isKey = AL.ParseBool(isKeyValue, false);
 																condition = isKey;
 																if (condition)
 																{
@@ -841,7 +841,7 @@ namespace ceo190K {
 						// A Message is only set for a failed entry with a non-empty error message.
 						// It is FAILED when there is no status code, and otherwise code:message,
 						// for example 404:Not found.
-						condition = !AL.tH(entry.nX("Success"), false);
+						condition = !AL.ParseBool(entry.nX("Success"), false);
 						if (condition)
 						{
 							string errorMessage = entry.nX("ErrorMessage");
@@ -1130,7 +1130,7 @@ namespace ceo190K {
 			{
 				OperationItem row = MetadataRows.G();
 				EvdeFen.Sql.ColumnInfo info = columns.N(i);
-				bool isPseudoColumn = AL.tH(info.GetExtraInfo("IsPseudoColumn"), false);
+				bool isPseudoColumn = AL.ParseBool(info.GetExtraInfo("IsPseudoColumn"), false);
 				// When pseudo columns are requested, only pseudo columns are returned. Otherwise
 				// pseudo columns are dropped unless the PseudoColumns connection property lists
 				// them for this table.
@@ -1218,7 +1218,7 @@ namespace ceo190K {
 				{
 					row.yh("PrimaryKeyName", info.GetExtraInfo("PrimaryKeyName"));
 				}
-				bool isArray = AL.tH(info.GetExtraInfo("IsArray"), false);
+				bool isArray = AL.ParseBool(info.GetExtraInfo("IsArray"), false);
 				row.yh("IsArray", isArray ? "true" : "false");
 				row.yh("IsPseudoColumn", isPseudoColumn ? "true" : "false");
 				condition = info.GetPrecision() > -1;
@@ -1397,7 +1397,7 @@ namespace ceo190K {
 				row.yh("NumbericScale", string.Concat(info.GetScale()));
 				row.yh("IsNullable", string.Concat(info.GetIsNullable()));
 				row.yh("IsRequired", string.Concat(info.GetIsRequired()));
-				bool isArray = AL.tH(info.GetExtraInfo("IsArray"), false);
+				bool isArray = AL.ParseBool(info.GetExtraInfo("IsArray"), false);
 				row.yh("IsArray", isArray ? "true" : "false");
 				row.yh("Description", info.GetDescription());
 				row.yh("Ordinal", string.Concat(info.GetOrdinal()));
@@ -2496,7 +2496,7 @@ namespace ceo190K {
 			{
 				defaultValue = true;
 			}
-			return AL.tH(table.GetExtraInfo("IsUpdateable"), defaultValue) ? "true" : "false";
+			return AL.ParseBool(table.GetExtraInfo("IsUpdateable"), defaultValue) ? "true" : "false";
 		}
 
 		private static string[] GetSupportedOperators()

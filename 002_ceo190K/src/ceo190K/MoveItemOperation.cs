@@ -38,7 +38,7 @@ namespace ceo190K
             m.xT("UsePlatformHTTPClient=true");
          }
          string platform = (O.nU("platform").Equals("Exchange_Online")) ? "Exchange2013_SP1" : O.nU("platform");
-         string folderName = AL.tN(O.nU("folderdisplayname"), null);
+         string folderName = AL.DefaultIfEmpty(O.nU("folderdisplayname"), null);
          // folderdisplayname is lowered here without a null check, so the input has to be present.
          string folderNameLower = folderName.ToLower();
          bool folderDistinguished = DistinguishedFolders.Split(',').Contains(folderNameLower);
@@ -50,7 +50,7 @@ namespace ceo190K
             {
             // set up request based on distinguished folder name
             folderName = folderNameLower;
-            var_IN.r(AL.mb(@"<?xml version=""1.0"" encoding=""utf-8""?>
+            var_IN.r(AL.Format(@"<?xml version=""1.0"" encoding=""utf-8""?>
 <soap:Envelope xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance""
                xmlns:m=""http://schemas.microsoft.com/exchange/services/2006/messages""
                xmlns:t=""http://schemas.microsoft.com/exchange/services/2006/types""
@@ -76,7 +76,7 @@ namespace ceo190K
             // get folder ID based on folder display name
             folderName = GetFolderID(mirorelBox, platform);
             // set up request based on folder ID
-            var_IN.r(AL.mb(@"<?xml version=""1.0"" encoding=""utf-8""?>
+            var_IN.r(AL.Format(@"<?xml version=""1.0"" encoding=""utf-8""?>
 <soap:Envelope xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance""
                xmlns:m=""http://schemas.microsoft.com/exchange/services/2006/messages""
                xmlns:t=""http://schemas.microsoft.com/exchange/services/2006/types""

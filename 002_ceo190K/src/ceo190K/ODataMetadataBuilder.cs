@@ -53,7 +53,7 @@ namespace ceo190K {
 
                 if (allowResourceUrl) {
                     w.yh("_odataserviceurl", ddd.GetConnectionProperty("_odataserviceurl"));
-                    isResourceUrl = tableInfo != null && AL.tH(tableInfo.GetExtraInfo("other:IsResourceURL"), false);
+                    isResourceUrl = tableInfo != null && AL.ParseBool(tableInfo.GetExtraInfo("other:IsResourceURL"), false);
                     if (isResourceUrl) {
                         w.yh("_odatatablefeeddata", ddd.GetConnectionProperty("_odatatablefeeddata"));
                     } else {

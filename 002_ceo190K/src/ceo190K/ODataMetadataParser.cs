@@ -45,8 +45,8 @@ namespace ceo190K {
             serviceUrl = url;
             metadata = new EdmModel();
             metadata.K = url;
-            getAnnotations = AL.tH(settings.nU("getannotations"), false);
-            getFunctions = AL.tH(settings.nU("getfunctions"), false);
+            getAnnotations = AL.ParseBool(settings.nU("getannotations"), false);
+            getFunctions = AL.ParseBool(settings.nU("getfunctions"), false);
             B = new XmlEventReader();
             B.L(this);
             B.Q(false);
@@ -153,7 +153,7 @@ namespace ceo190K {
                 throw new OperationException("xml", AL.QK(parseError));
             }
             metadata.I = dga;
-            bool sortColumns = AL.tH(dfv.nU("sortcolumns"), true);
+            bool sortColumns = AL.ParseBool(dfv.nU("sortcolumns"), true);
             if (includeEntityTypes) {
                 for (int index = 0; index < pendingComplexTypes.Size(); index++) {
                     EdmPendingComplexType pending = (EdmPendingComplexType)pendingComplexTypes.Get(index);
@@ -358,7 +358,7 @@ namespace ceo190K {
                     metadata.U.Add(schema);
                 } else if (qualifiedName.Equals("EntityType")) {
                     EdmEntityType entityType = new EdmEntityType();
-                    entityType.T = AL.tH(B.B("Abstract"), false);
+                    entityType.T = AL.ParseBool(B.B("Abstract"), false);
                     entityType.k = B.B("BaseType");
                     entityType.M = B.B("Name");
                     for (int index = 0; index < B.S(); index++) {
@@ -389,7 +389,7 @@ namespace ceo190K {
                     function.W = qualifiedName.Equals("Action");
                     string isBound = B.B("IsBound");
                     if (!AL.fM(isBound)) {
-                        function.l = AL.tH(isBound, function.s);
+                        function.l = AL.ParseBool(isBound, function.s);
                     }
                     currentSchema.K.Add(function);
                 } else if (currentPath.EndsWith("/EntityContainer/Annotation")) {
@@ -428,13 +428,13 @@ namespace ceo190K {
                     string isComposable = B.B("IsComposable");
                     string isSideEffecting = B.B("IsSideEffecting");
                     if (!AL.fM(isBindable)) {
-                        function.s = AL.tH(isBindable, function.s);
+                        function.s = AL.ParseBool(isBindable, function.s);
                     }
                     if (!AL.fM(isComposable)) {
-                        function.O = AL.tH(isComposable, function.O);
+                        function.O = AL.ParseBool(isComposable, function.O);
                     }
                     if (!AL.fM(isSideEffecting)) {
-                        function.W = AL.tH(isSideEffecting, function.W);
+                        function.W = AL.ParseBool(isSideEffecting, function.W);
                     }
                     function.Y = B.B("HttpMethod");
                 } else if (getFunctions && qualifiedName.Equals("ReturnType") && (currentPath.EndsWith("FunctionImport/ReturnType") || currentPath.EndsWith("ActionImport/ReturnType") || currentPath.EndsWith("Function/ReturnType") || currentPath.EndsWith("Action/ReturnType"))) {
@@ -458,7 +458,7 @@ namespace ceo190K {
                         parameter.y = AL.Mr(maxLength);
                     }
                     if (!AL.fM(nullable)) {
-                        parameter.dft = AL.tH(nullable, parameter.dft);
+                        parameter.dft = AL.ParseBool(nullable, parameter.dft);
                     }
                     if (!AL.fM(precision) && AL.QJ(precision)) {
                         parameter.T = AL.Mr(precision);
@@ -501,13 +501,13 @@ namespace ceo190K {
                         EdmProperty column = new EdmProperty();
                         column.u = B.B("Name");
                         column.e = ODataLiterals.G(B.B("Type"));
-                        column.T = AL.tH(B.B("Nullable"), true);
+                        column.T = AL.ParseBool(B.B("Nullable"), true);
                         column.w = B.B("MaxLength");
                         if (!AL.fM(B.B("Scale")) && AL.QJ(B.B("Scale"))) {
-                            column.x = AL.tm(B.B("Scale"), column.x);
+                            column.x = AL.ParseInt(B.B("Scale"), column.x);
                         }
                         if (!AL.fM(B.B("Precision")) && AL.QJ(B.B("Precision"))) {
-                            column.U = AL.tm(B.B("Precision"), column.U);
+                            column.U = AL.ParseInt(B.B("Precision"), column.U);
                         }
                         for (int index = 0; index < B.S(); index++) {
                             if (propertyAttributes.IndexOf(B.K(index).ToLower()) == -1) {
@@ -556,11 +556,11 @@ namespace ceo190K {
                         navigation.P = B.B("Name");
                         if (dga >= 4d) {
                             if (!AL.fM(B.B("containstarget"))) {
-                                navigation.x = AL.tH(B.B("containstarget"), false);
+                                navigation.x = AL.ParseBool(B.B("containstarget"), false);
                             }
                             navigation.H = B.B("Partner");
                             navigation.R = B.B("Type");
-                            navigation.h = AL.tH(B.B("Nullable"), true);
+                            navigation.h = AL.ParseBool(B.B("Nullable"), true);
                         } else {
                             navigation.n = B.B("ToRole");
                             navigation.v = B.B("FromRole");
@@ -594,7 +594,7 @@ namespace ceo190K {
                         string isFlags = B.B("IsFlags");
                         string underlyingType = B.B("UnderlyingType");
                         if (!AL.fM(isFlags)) {
-                            enumType.B = AL.tH(isFlags, false);
+                            enumType.B = AL.ParseBool(isFlags, false);
                         }
                         if (!AL.fM(underlyingType)) {
                             enumType.R = underlyingType;
@@ -606,7 +606,7 @@ namespace ceo190K {
                         EdmProperty column = new EdmProperty();
                         column.u = B.B("Name");
                         column.e = B.B("Type");
-                        column.T = AL.tH(B.B("Nullable"), true);
+                        column.T = AL.ParseBool(B.B("Nullable"), true);
                         column.w = B.B("MaxLength");
                         column.a = false;
                         ResolveComplexType(column, column.e);

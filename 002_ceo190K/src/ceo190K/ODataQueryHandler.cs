@@ -66,7 +66,7 @@ namespace ceo190K {
                     ddq.PO(table.GetExtraInfo("other:TableKind"));
                     kind = "navigation_set".Equals(table.GetExtraInfo("other:TableKind")) ? "Collection" : "Entity";
                     w.yh("navigationType", kind);
-                    parentIsSingle = AL.tH(table.GetExtraInfo("other:ParentIsSingle"), false);
+                    parentIsSingle = AL.ParseBool(table.GetExtraInfo("other:ParentIsSingle"), false);
                     if (!parentIsSingle)
                         w.yh("parentType", "EntitySet");
                     else
@@ -86,7 +86,7 @@ namespace ceo190K {
             // collection or has been filtered, or for a filtered parent that is not a single
             // entity. Any other case clears ordering, top, skip and client paging.
             bool keepQueryOptions = (parentFiltered || isNavigation || !isEntity)
-                && (parentFiltered || !isNavigation || !AL.tH(table.GetExtraInfo("other:ParentIsSingle"), false))
+                && (parentFiltered || !isNavigation || !AL.ParseBool(table.GetExtraInfo("other:ParentIsSingle"), false))
                 && (!parentFiltered || !isEntity);
             if (!keepQueryOptions) {
                 ddu = false;
@@ -163,7 +163,7 @@ namespace ceo190K {
                     nextRows = StringHelpers.Substring(nextRows, nextRows.IndexOf("|") + 1);
                 }
                 if (nextRows.IndexOf("cdataoffset=") > -1)
-                    deb = AL.tm(StringHelpers.Substring(nextRows, 12), 0);
+                    deb = AL.ParseInt(StringHelpers.Substring(nextRows, 12), 0);
                 else {
                     SetDirectUrl(nextRows);
                     hasUrl = true;
@@ -292,7 +292,7 @@ namespace ceo190K {
                 if (AL.fM(tableHref)) {
                     tableHref = h.nU("tablehref");
                     if (AL.fM(tableHref))
-                        tableHref = X + AL.ff(parser.GetSelect().GetTableName());
+                        tableHref = X + AL.EscapeUrl(parser.GetSelect().GetTableName());
                 }
                 if (!parentFiltered) {
                     if (w.nX("urltype").Equals("search")) {
@@ -401,7 +401,7 @@ namespace ceo190K {
                         index++;
                     }
                 } else {
-                    if (AL.tH(column.GetExtraInfo("other:iscollection"), false)) {
+                    if (AL.ParseBool(column.GetExtraInfo("other:iscollection"), false)) {
                         String name = column.GetColumnName();
                         if (!AL.fM(column.GetExtraInfo("other:internalcolumnname")))
                             name = column.GetExtraInfo("other:internalcolumnname");
@@ -436,7 +436,7 @@ namespace ceo190K {
                 parentName = StringHelpers.Substring(tableHref, 0, tableHref.LastIndexOf('/'));
                 parentName = StringHelpers.Substring(parentName, parentName.LastIndexOf('/') + 1);
             }
-            bool resolved = ODataRequestBuilder.N(columns, ddd, filters, statement, AL.tH(table.GetExtraInfo("other:ParentIsSingle"), false));
+            bool resolved = ODataRequestBuilder.N(columns, ddd, filters, statement, AL.ParseBool(table.GetExtraInfo("other:ParentIsSingle"), false));
             if (!resolved) {
                 bool useIdUrl = dda;
                 dda = false;
@@ -474,7 +474,7 @@ namespace ceo190K {
         }
         private static void CollectReflectValues(ColumnInfo[] columns, String property, OperationContext query, SqlConditionNode criteria, TypedHashtable<String, String> values) {
             foreach (ColumnInfo column in columns) {
-                if (!AL.fM(column.GetExtraInfo(property)) && AL.tH(column.GetExtraInfo(property), false)) {
+                if (!AL.fM(column.GetExtraInfo(property)) && AL.ParseBool(column.GetExtraInfo(property), false)) {
                     if (query.nU(column.GetColumnName()) != null)
                         values.Put(column.GetColumnName(), query.nU(column.GetColumnName()));
                     else if (criteria != null) {

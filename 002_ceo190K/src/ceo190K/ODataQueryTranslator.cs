@@ -226,21 +226,21 @@ namespace ceo190K
                 AppendTransformation(builder, "compute", this.applyParts.Compute);
                 if (!AL.fM(this.applyParts.Filter))
                 {
-                    AppendTransformation(builder, "filter", AL.ff(this.applyParts.Filter));
+                    AppendTransformation(builder, "filter", AL.EscapeUrl(this.applyParts.Filter));
                 }
 
                 // When both are present, the aggregate goes inside groupby, so the totals are
                 // computed per group.
                 if (this.applyParts.GroupBy != null && this.applyParts.Aggregate != null)
                 {
-                    AppendTransformation(builder, "groupby", this.applyParts.GroupBy + ",aggregate(" + AL.ff(this.applyParts.Aggregate) + ")");
+                    AppendTransformation(builder, "groupby", this.applyParts.GroupBy + ",aggregate(" + AL.EscapeUrl(this.applyParts.Aggregate) + ")");
                 }
                 else
                 {
                     AppendTransformation(builder, "groupby", this.applyParts.GroupBy);
                     if (this.applyParts.Aggregate != null)
                     {
-                        AppendTransformation(builder, "aggregate", AL.ff(this.applyParts.Aggregate));
+                        AppendTransformation(builder, "aggregate", AL.EscapeUrl(this.applyParts.Aggregate));
                     }
                 }
 
@@ -248,7 +248,7 @@ namespace ceo190K
                 // aliases.
                 if (!AL.fM(this.applyParts.Having))
                 {
-                    AppendTransformation(builder, "filter", AL.ff(this.applyParts.Having));
+                    AppendTransformation(builder, "filter", AL.EscapeUrl(this.applyParts.Having));
                 }
 
                 apply = builder.ToString();
@@ -399,8 +399,8 @@ namespace ceo190K
             }
 
             ColumnInfo info = this.C.r(column.GetColumnName());
-            bool isPseudo = AL.tH(info.GetExtraInfo("IsPseudoColumn"), false);
-            bool isNavigation = AL.tH(info.GetExtraInfo("other:isnavigation"), false);
+            bool isPseudo = AL.ParseBool(info.GetExtraInfo("IsPseudoColumn"), false);
+            bool isNavigation = AL.ParseBool(info.GetExtraInfo("other:isnavigation"), false);
             if (!isPseudo && !isNavigation && (table == null || table.GetName().Equals(statement.GetTableName())))
             {
                 string columnName = mm(column.GetColumnName(), this.C);
@@ -646,7 +646,7 @@ namespace ceo190K
                     ODataRequestBuilder.V(columnName, select, selected);
                 }
             }
-            else if (!AL.tH(column.GetExtraInfo("other:isnavigation"), false))
+            else if (!AL.ParseBool(column.GetExtraInfo("other:isnavigation"), false))
             {
                 ODataRequestBuilder.V(columnName, select, selected);
             }
@@ -691,7 +691,7 @@ namespace ceo190K
                 SqlGeneralColumn column = (SqlGeneralColumn)spec.GetExpr();
                 string columnName = column.GetColumnName();
                 ColumnInfo info = QueryHelpers.A(columnName, columns);
-                if (!AL.tH(info.GetExtraInfo("other:iscollection"), false) && !AL.tH(info.GetExtraInfo("other:isnavigation"), false) && AL.tH(info.GetExtraInfo("other:supportsorderby"), true))
+                if (!AL.ParseBool(info.GetExtraInfo("other:iscollection"), false) && !AL.ParseBool(info.GetExtraInfo("other:isnavigation"), false) && AL.ParseBool(info.GetExtraInfo("other:supportsorderby"), true))
                 {
                     string path = GetColumnPath(column, columns, navigationPath);
                     if ((!plainQuery || !AL.EqualsIgnoreCase("navigation_set", navigationMode)) && !path.StartsWith("EvdeFen/"))
@@ -1041,7 +1041,7 @@ namespace ceo190K
                 bool filterable;
                 // Columns flagged as not supporting filters make the criterion unsendable. A
                 // missing flag counts as supported.
-                if ((leftOperand.T == null || AL.tH(leftOperand.T.GetExtraInfo("other:supportsfilter"), true)) && (rightOperand.T == null || AL.tH(rightOperand.T.GetExtraInfo("other:supportsfilter"), true)))
+                if ((leftOperand.T == null || AL.ParseBool(leftOperand.T.GetExtraInfo("other:supportsfilter"), true)) && (rightOperand.T == null || AL.ParseBool(rightOperand.T.GetExtraInfo("other:supportsfilter"), true)))
                 {
                     // A comparison on a collection needs a lambda such as any(...). When
                     // lambdaOperator is "none", no lambda is available, so the criterion is
@@ -1185,7 +1185,7 @@ namespace ceo190K
                     // last '|' is kept, then everything before ".Edm." is taken. For example,
                     // "X|Ns.Kind.Edm.Int32" gives "Ns.Kind". String literals compared with such a
                     // column are formatted as that enum.
-                    if (leftOperand.D == QueryHelpers.OperandKind.MARK_FIELD && (leftOperand.T != null && AL.tH(leftOperand.T.GetExtraInfo("other:isenumeration"), false)) && ((leftOperand.DataType.IndexOf(".Edm.") > -1)))
+                    if (leftOperand.D == QueryHelpers.OperandKind.MARK_FIELD && (leftOperand.T != null && AL.ParseBool(leftOperand.T.GetExtraInfo("other:isenumeration"), false)) && ((leftOperand.DataType.IndexOf(".Edm.") > -1)))
                     {
                         enumType = leftOperand.DataType;
                         if (enumType.IndexOf('|') > -1)
@@ -1195,7 +1195,7 @@ namespace ceo190K
 
                         enumType = StringHelpers.Substring(enumType, 0, enumType.IndexOf(".Edm."));
                     }
-                    else if (rightOperand.D == QueryHelpers.OperandKind.MARK_FIELD && (rightOperand.T != null && AL.tH(rightOperand.T.GetExtraInfo("other:isenumeration"), false)) && ((rightOperand.DataType.IndexOf(".Edm.") > -1)))
+                    else if (rightOperand.D == QueryHelpers.OperandKind.MARK_FIELD && (rightOperand.T != null && AL.ParseBool(rightOperand.T.GetExtraInfo("other:isenumeration"), false)) && ((rightOperand.DataType.IndexOf(".Edm.") > -1)))
                     {
                         enumType = rightOperand.DataType;
                         if (enumType.IndexOf('|') > -1)
@@ -1568,7 +1568,7 @@ namespace ceo190K
             operand.D = QueryHelpers.OperandKind.MARK_FIELD;
             ColumnInfo info = QueryHelpers.A(column.GetColumnName(), this.C);
             operand.T = info;
-            operand.IsCollection = AL.tH(info.GetExtraInfo("other:iscollection"), operand.IsCollection);
+            operand.IsCollection = AL.ParseBool(info.GetExtraInfo("other:iscollection"), operand.IsCollection);
             operand.DataType = info.GetExtraInfo("other:internaldatatype");
             string name = info.GetExtraInfo("other:internalcolumnname");
             if (AL.fM(name))
@@ -1638,7 +1638,7 @@ namespace ceo190K
                 string path = V(expression, columns, quoted, navigationPath);
                 if (!AL.fM(path))
                 {
-                    groupBy.Append((groupBy.Length() > 0 ? "," : "")).Append(AL.ff(path));
+                    groupBy.Append((groupBy.Length() > 0 ? "," : "")).Append(AL.EscapeUrl(path));
                 }
             }
 
@@ -2185,7 +2185,7 @@ namespace ceo190K
             bool isPseudo = false;
             if (((IColumnListing<ColumnInfo>)this.C).H(columnName))
             {
-                isPseudo = AL.tH(this.C.r(columnName).GetExtraInfo("IsPseudoColumn"), isPseudo);
+                isPseudo = AL.ParseBool(this.C.r(columnName).GetExtraInfo("IsPseudoColumn"), isPseudo);
             }
 
             return isPseudo;
@@ -2203,7 +2203,7 @@ namespace ceo190K
             {
                 isKeyword = true;
             }
-            else if (((IColumnListing<ColumnInfo>)this.C).H(columnName) && AL.tH(this.C.r(columnName).GetExtraInfo
+            else if (((IColumnListing<ColumnInfo>)this.C).H(columnName) && AL.ParseBool(this.C.r(columnName).GetExtraInfo
                 ("ispseudocolumn"), false))
             {
                 isKeyword = true;
@@ -2717,7 +2717,7 @@ namespace ceo190K
                             }
                             else
                             {
-                                sortedKeys[keyIndex++] = AL.ff(name) + "=" + ODataLiterals.H(dataType, this.KeyValues.Get(column), version, "", formatFlag, dateFormat, dateTimeFormat, dateTimeOffsetFormat, valueFormat, true);
+                                sortedKeys[keyIndex++] = AL.EscapeUrl(name) + "=" + ODataLiterals.H(dataType, this.KeyValues.Get(column), version, "", formatFlag, dateFormat, dateTimeFormat, dateTimeOffsetFormat, valueFormat, true);
                             }
                         }
                         else

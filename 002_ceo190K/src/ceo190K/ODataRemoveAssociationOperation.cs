@@ -24,10 +24,10 @@ namespace ceo190K {
 					fromKeyType = columns[index].GetExtraInfo("other:internaldatatype");
 				}
 				else {
-					check = !AL.tH(columns[index].GetExtraInfo("other:isnavigation"), false) || !AL.EqualsIgnoreCase(columns[index].GetExtraInfo("other:internalcolumnname"), navProperty);
+					check = !AL.ParseBool(columns[index].GetExtraInfo("other:isnavigation"), false) || !AL.EqualsIgnoreCase(columns[index].GetExtraInfo("other:internalcolumnname"), navProperty);
 					if (!check) {
 						refTable = columns[index].GetExtraInfo("other:navgationreftable");
-						isCollection = AL.tH(columns[index].GetExtraInfo("other:naviscollection"), false);
+						isCollection = AL.ParseBool(columns[index].GetExtraInfo("other:naviscollection"), false);
 					}
 				}
 			}

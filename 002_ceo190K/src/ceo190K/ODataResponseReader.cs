@@ -76,17 +76,17 @@ namespace ceo190K {
             this.TableName = column.GetTableName();
             // The boolean flags go through AL.tH with false as the fallback, so each flag is false
             // unless the stored value converts to true.
-            this.IsEnumeration = AL.tH(column.GetExtraInfo("other:isenumeration"), false);
+            this.IsEnumeration = AL.ParseBool(column.GetExtraInfo("other:isenumeration"), false);
             this.IsKey = column.GetIsKey();
             this.IsNullable = column.GetIsNullable();
-            this.IsInternalKey = AL.tH(column.GetExtraInfo("other:internalkey"), false);
+            this.IsInternalKey = AL.ParseBool(column.GetExtraInfo("other:internalkey"), false);
             this.IsReadOnly = column.GetIsReadonly();
-            this.IsNavigation = AL.tH(column.GetExtraInfo("other:isnavigation"), false);
-            this.IsCollection = AL.tH(column.GetExtraInfo("other:iscollection"), false);
+            this.IsNavigation = AL.ParseBool(column.GetExtraInfo("other:isnavigation"), false);
+            this.IsCollection = AL.ParseBool(column.GetExtraInfo("other:iscollection"), false);
             // "required" and "ispseudocolumn" are read without the "other:" prefix that the other
             // extra-info keys carry.
-            this.IsRequired = AL.tH(column.GetExtraInfo("required"), false);
-            this.IsPseudoColumn = AL.tH(column.GetExtraInfo("ispseudocolumn"), false);
+            this.IsRequired = AL.ParseBool(column.GetExtraInfo("required"), false);
+            this.IsPseudoColumn = AL.ParseBool(column.GetExtraInfo("ispseudocolumn"), false);
         }
         /// <summary>
         /// Copies every field except Properties and ChildColumns. EnumValues is assigned by
@@ -178,7 +178,7 @@ namespace ceo190K {
             // The OData version is applied first, since ConfigureJson picks paths by version
             // through dga.
             yf(settings.nU("odataversion"));
-            this.useIdUrl = AL.tH(dfv.nU("useidurl"), useIdUrl);
+            this.useIdUrl = AL.ParseBool(dfv.nU("useidurl"), useIdUrl);
             // Every "parentid:*" setting is stored under its key with the first 9 characters
             // removed. That is the length of "parentid:", so "parentid:Orders" is stored as
             // "Orders".
@@ -589,7 +589,7 @@ namespace ceo190K {
                 }
                 // The repeat-name element map is built only when "setrepeatnameelementmap"
                 // converts to true.
-                if (AL.tH(dfv.nU("setrepeatnameelementmap"), false)) {
+                if (AL.ParseBool(dfv.nU("setrepeatnameelementmap"), false)) {
                     OrderedNameMap repeatNameMap = new OrderedNameMap();
                     for (int index = 0; index < settings.ni("repeatnameelementmap:path"); index++) {
                         repeatNameMap.Put("/json/" + settings.Un("repeatnameelementmap:path", index), settings.Un("repeatnameelementmap:name", index));

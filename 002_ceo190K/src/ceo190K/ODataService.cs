@@ -48,7 +48,7 @@ namespace ceo190K {
                         P = dfv.nU("ConvertToTimezone");
                     }
                     if (!AL.fM(dfv.nU("useidurl"))) {
-                        dgc = AL.tH(dfv.nU("useidurl"), dgc);
+                        dgc = AL.ParseBool(dfv.nU("useidurl"), dgc);
                     }
                 }
                 public void m(string url, string mode, string method) {
@@ -202,7 +202,7 @@ namespace ceo190K {
 
                     AddVersionHeaders(request);
 
-                    bool allowResourceUrl = AL.tH(dfv.nU("allowresourceurl"), false);
+                    bool allowResourceUrl = AL.ParseBool(dfv.nU("allowresourceurl"), false);
 
                     TablesFeedReader parser = new TablesFeedReader(dfv);
                     parser.G(option);
@@ -281,7 +281,7 @@ namespace ceo190K {
                         if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
                             postData = ODataLiterals.Y("",link,"",dfv.nU("schemanamespace") , dfv.nU("entityname") , this.u, dga, e, dfy, dfz, this.P, "insert");
                         }else{
-                            postData = ODataLiterals.Y("",link,"",dfv.nU("schemanamespace") , dfv.nU("entityname") , this.u, dga, e, dfy, dfz, AL.tH(dfv.nU("excludeType"), false), this.P, "insert");
+                            postData = ODataLiterals.Y("",link,"",dfv.nU("schemanamespace") , dfv.nU("entityname") , this.u, dga, e, dfy, dfz, AL.ParseBool(dfv.nU("excludeType"), false), this.P, "insert");
                         }
                     }
 
@@ -381,7 +381,7 @@ namespace ceo190K {
                         if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
                             postData = ODataLiterals.Y(url,link,"",dfv.nU("schemanamespace") , dfv.nU("entityname") , this.u, dga, e, dfy, dfz, this.P, "update");
                         }else{
-                            postData = ODataLiterals.Y("",link,"",dfv.nU("schemanamespace") , dfv.nU("entityname") , this.u, dga, e, dfy, dfz, AL.tH(dfv.nU("excludeType"), false), this.P, "insert");
+                            postData = ODataLiterals.Y("",link,"",dfv.nU("schemanamespace") , dfv.nU("entityname") , this.u, dga, e, dfy, dfz, AL.ParseBool(dfv.nU("excludeType"), false), this.P, "insert");
                         }
                     }
 
@@ -456,7 +456,7 @@ namespace ceo190K {
 
                     bool continueOnError = false;
                     if(!AL.fM(dfv.nU("continueonerror"))) {
-                        continueOnError = AL.tH(dfv.nU("continueonerror"),false);
+                        continueOnError = AL.ParseBool(dfv.nU("continueonerror"),false);
                     }
 
                     AddVersionHeaders(request);
@@ -660,7 +660,7 @@ namespace ceo190K {
                             result = result + "?" + dfv.nU("customurlparams");
                         }
                     }else if(mode.Equals("insert")) {
-                        result = url + AL.ff(dfv.nU("entityset"));
+                        result = url + AL.EscapeUrl(dfv.nU("entityset"));
                         if(!AL.fM(dfv.nU("customurlparams"))) {
                             result = result + "?" + dfv.nU("customurlparams");
                         }
@@ -690,7 +690,7 @@ namespace ceo190K {
                                 if(AL.fM(dfv.nU("entityset"))) {
                                     throw new WrappedOperationException("Either specify a directurl, or enter the entityset and url to the Odata services file.");
                                 }
-                                query = url + AL.ff(dfv.nU("entityset"));
+                                query = url + AL.EscapeUrl(dfv.nU("entityset"));
                             }
                             if(!AL.fM(count) && count.ToLower().Equals("countonly")) {
                                 query = query + "/$count?";
@@ -708,29 +708,29 @@ namespace ceo190K {
                                 query = query + "$apply=" + dfv.nU("apply") + "&";
                             }
                             if(!AL.fM(dfv.nU("select"))) {
-                                if(dfv.nU("select").Length < AL.tm(dfv.nU("maxselectlength"),1000)) {
-                                    query = query + "$select=" + AL.ff(AL.Oy(dfv.nU("select")," ","")) + "&";
+                                if(dfv.nU("select").Length < AL.ParseInt(dfv.nU("maxselectlength"),1000)) {
+                                    query = query + "$select=" + AL.EscapeUrl(AL.Oy(dfv.nU("select")," ","")) + "&";
                                 }
                             }
                             if(!AL.fM(dfv.nU("filter"))) {
-                                query = query + "$filter=" + AL.ff(dfv.nU("filter")) + "&";
+                                query = query + "$filter=" + AL.EscapeUrl(dfv.nU("filter")) + "&";
                             }
 
                             if(!AL.fM(dfv.nU("orderby")) && !count.ToLower().Equals("countonly")) {
-                                query = query + "$orderby=" + AL.ff(dfv.nU("orderby")) + "&";
+                                query = query + "$orderby=" + AL.EscapeUrl(dfv.nU("orderby")) + "&";
                             }
 
                             if(!AL.fM(dfv.nU("skip")) && !count.ToLower().Equals("countonly")) {
-                                query = query + "$skip=" + AL.ff(AL.Oy(dfv.nU("skip")," ","")) + "&";
+                                query = query + "$skip=" + AL.EscapeUrl(AL.Oy(dfv.nU("skip")," ","")) + "&";
                             }
 
                             if(!AL.fM(dfv.nU("top")) && !count.ToLower().Equals("countonly")) {
-                                query = query + "$top=" + AL.ff(AL.Oy(dfv.nU("top")," ","")) + "&";
+                                query = query + "$top=" + AL.EscapeUrl(AL.Oy(dfv.nU("top")," ","")) + "&";
                             }
                         }
 
                         if(!AL.fM(expand) && !count.ToLower().Equals("countonly")) {
-                            query = query + "$expand=" + AL.ff(expand) + "&";
+                            query = query + "$expand=" + AL.EscapeUrl(expand) + "&";
                         }
 
                         if(!AL.fM(dfv.nU("customqueryoptions"))) {
@@ -759,7 +759,7 @@ namespace ceo190K {
                     return result;
                 }
                 private void AddRequestDigest(HttpRequestSettings request, string url) {
-                    if(AL.tH(dfv.nU("usesponlineauth"), false) && url.IndexOf("/_api/") > -1) {
+                    if(AL.ParseBool(dfv.nU("usesponlineauth"), false) && url.IndexOf("/_api/") > -1) {
                         url = StringHelpers.Substring(url,0,url.IndexOf("/_api/") + 6);
                         string originalUrl = request.sz();
                         request.lM(url + "contextinfo");
@@ -788,7 +788,7 @@ namespace ceo190K {
                             oauth.jN(dfv);
                             request.A("Authorization",OAuthSigner.V(oauth,"POST",url));
                             if (method.Equals("GET")) {
-                                bool lowerCase = AL.tH(dfv.nU("UseLowerCaseForBearerToken"), false);
+                                bool lowerCase = AL.ParseBool(dfv.nU("UseLowerCaseForBearerToken"), false);
                                 string authorization = OAuthSigner.V(oauth,"GET",url);
                                 if (lowerCase && authorization.StartsWith("Bearer")) {
                                     authorization = "b" + StringHelpers.Substring(authorization,1);
@@ -801,7 +801,7 @@ namespace ceo190K {
                         http.r(body);
 
                         if(reader != null) {
-                            if(AL.tH(dfv.nU("addHeadersToOutput"),false)) {
+                            if(AL.ParseBool(dfv.nU("addHeadersToOutput"),false)) {
                                 reader.aO(true);
                                 reader.ae(http);
                                 reader.gz(url);
@@ -940,7 +940,7 @@ namespace ceo190K {
                     }
                 }
                 private void AddAcceptHeader(HttpRequestSettings request) {
-                    if(AL.tH(dfv.nU("appendAcceptHeader"),true)) {
+                    if(AL.ParseBool(dfv.nU("appendAcceptHeader"),true)) {
                         if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
                             request.A("accept","application/atom+xml,application/atomsvc+xml,application/xml");
                         }else if(dfx.Equals("JSON") && dga >= 4) {
@@ -995,8 +995,8 @@ namespace ceo190K {
                     }
                 }
                 protected internal void D(int level, string message) {
-                    if(!AL.fM(dfv.nU("logfile")) && !AL.fM(dfv.nU("verbosity")) && AL.tm(dfv.nU("verbosity"),1) >= level) {
-                        LogFile.I(dfv.nU("logfile")).u(AL.tm(dfv.nU("verbosity"),1),message);
+                    if(!AL.fM(dfv.nU("logfile")) && !AL.fM(dfv.nU("verbosity")) && AL.ParseInt(dfv.nU("verbosity"),1) >= level) {
+                        LogFile.I(dfv.nU("logfile")).u(AL.ParseInt(dfv.nU("verbosity"),1),message);
                     }
                 }
             }

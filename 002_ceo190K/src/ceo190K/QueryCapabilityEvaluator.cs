@@ -13,14 +13,14 @@ namespace ceo190K {
 			IQueryEvaluationResult result;
 			bool check;
 			try {
-				dfm = AL.tH(U.GetConnectionProperty("SupportsFormulas"), dfm);
+				dfm = AL.ParseBool(U.GetConnectionProperty("SupportsFormulas"), dfm);
 				tableInfo = QueryHelpers.p(U, null, null, p.GetName(), true, false);
 				tableKind = tableInfo.GetExtraInfo("other:TableKind");
 				tableHref = tableInfo.GetExtraInfo("other:TableHref");
-				this.r = AL.tH(tableInfo.GetExtraInfo("other:SupportsOffset"), this.r);
+				this.r = AL.ParseBool(tableInfo.GetExtraInfo("other:SupportsOffset"), this.r);
 				check = !this.r;
 				if (!check) {
-					this.r = !AL.tH(U.GetConnectionProperty("UseClientSidePaging"), false);
+					this.r = !AL.ParseBool(U.GetConnectionProperty("UseClientSidePaging"), false);
 				}
 				a = QueryHelpers.u(U, query.GetTable().GetCatalog(), query.GetTable().GetSchema(), query.GetTable().GetName());
 				this.j = QueryHelpers.p(U, query.GetTable().GetCatalog(), query.GetTable().GetSchema(), query.GetTable().GetName(), true, false);
@@ -73,7 +73,7 @@ namespace ceo190K {
 							dfo.Y(a);
 							dfo.j("4.0");
 							dfo.N(dfl);
-							check = !isNavigation || !ODataRequestBuilder.N(a.A(), U, new TypedHashtable<string, ODataColumn>(), this.statement, AL.tH(this.j.GetExtraInfo("other:ParentIsSingle"), false));
+							check = !isNavigation || !ODataRequestBuilder.N(a.A(), U, new TypedHashtable<string, ODataColumn>(), this.statement, AL.ParseBool(this.j.GetExtraInfo("other:ParentIsSingle"), false));
 							if (!check) {
 								dfo.PY(StringHelpers.Substring(tableHref, tableHref.LastIndexOf('/') + 1));
 							}
@@ -225,7 +225,7 @@ namespace ceo190K {
 				try {
 					check = !supported;
 					if (!check) {
-						supported = !AL.tH(U.GetConnectionProperty("UseClientSidePaging"), false);
+						supported = !AL.ParseBool(U.GetConnectionProperty("UseClientSidePaging"), false);
 					}
 
 					check = !supported || !"navigation_set".Equals(tableKind) && !"navigation_single".Equals(tableKind);

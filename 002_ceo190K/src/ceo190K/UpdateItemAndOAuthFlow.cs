@@ -41,7 +41,7 @@ namespace ceo190K {
                 D(O, folderName);
             }
             string updates;
-            if (AL.tH(O.nU("isAttendeesTable"), false)) {
+            if (AL.ParseBool(O.nU("isAttendeesTable"), false)) {
                 // This throws if "totalattendees" is missing or not an integer. A count of 0 sends
                 // an empty attendee list, which replaces the existing attendees with none.
                 int attendeeCount = int.Parse(O.nU("totalattendees"));
@@ -71,7 +71,7 @@ namespace ceo190K {
             // field path.
             string attributes = BuildUpdateAttributes(folderName);
             HttpExchange request = new HttpExchange(base.m);
-            request.r(AL.mb(envelope, platform, attributes, itemId, changeKey, updates, impersonationHeader));
+            request.r(AL.Format(envelope, platform, attributes, itemId, changeKey, updates, impersonationHeader));
             string response = "";
             try {
                 try {
@@ -91,7 +91,7 @@ namespace ceo190K {
                         string itemsPath = "/Envelope/Body/UpdateItemResponse/ResponseMessages/UpdateItemResponseMessage/Items/{0}/ItemId";
                         // The item element name is chosen per folder, and the new Id and ChangeKey
                         // are read from that element.
-                        string itemPath = AL.mb(itemsPath, N(folderName));
+                        string itemPath = AL.Format(itemsPath, N(folderName));
                         xpaths.Put(itemPath + "@Id", "ItemId");
                         xpaths.Put(itemPath + "@ChangeKey", "ChangeKey");
                         outputs.P(xpaths, itemPath, false);
@@ -846,25 +846,25 @@ namespace ceo190K {
                     I = "https://" + I;
                 }
 
-                base.Y = AL.mb(U[endpointIndex], I);
-                base.m = AL.mb(Y[endpointIndex], I);
-                X = AL.mb(n[endpointIndex], I);
+                base.Y = AL.Format(U[endpointIndex], I);
+                base.m = AL.Format(Y[endpointIndex], I);
+                X = AL.Format(n[endpointIndex], I);
                 return;
             }
 
             if (!adminConsent)
             {
-                base.Y = AL.mb(U[endpointIndex], V);
+                base.Y = AL.Format(U[endpointIndex], V);
             }
             else
             {
                 // Admin consent replaces only the authorization URL. The token and refresh URLs
                 // stay on the normal endpoint.
-                base.Y = AL.mb(D, V);
+                base.Y = AL.Format(D, V);
             }
 
-            base.m = AL.mb(Y[endpointIndex], V);
-            X = AL.mb(n[endpointIndex], V);
+            base.m = AL.Format(Y[endpointIndex], V);
+            X = AL.Format(n[endpointIndex], V);
         }
         
         static AzureADOAuthFlow() {

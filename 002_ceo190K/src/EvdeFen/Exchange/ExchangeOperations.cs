@@ -120,7 +120,7 @@ namespace ceo190K
 						// The trailing '#' keys are appended once per matching column, building
 						// parallel lists that the request walks in step.
 						r.yh("fieldotherxpath#", fieldotherxpath);
-						r.yh("fieldotherindex#", AL.tN(c.GetExtraInfo("other:FieldIndex"), ""));
+						r.yh("fieldotherindex#", AL.DefaultIfEmpty(c.GetExtraInfo("other:FieldIndex"), ""));
 						r.yh("fieldname#", sNamesArray[fieldindex]);
 						r.yh("fieldvalue#", sValuesArray[fieldindex]);
 					}
@@ -166,7 +166,7 @@ namespace ceo190K
 						// If there's no specific xpath, use the default one built from the table and the field name
 						fieldotherxpath = AL.fM(fieldotherxpath) ? ExchangeProcedureBase.N(base.c) + @"/" + sNamesArray[fieldindex] : fieldotherxpath;
 						r.yh("fieldotherxpath#", fieldotherxpath);
-						r.yh("fieldotherindex#", AL.tN(c.GetExtraInfo("other:FieldIndex"), ""));
+						r.yh("fieldotherindex#", AL.DefaultIfEmpty(c.GetExtraInfo("other:FieldIndex"), ""));
 						r.yh("fieldotheruri#", c.GetExtraInfo("other:FieldURI"));
 						r.yh("fieldname#", sNamesArray[fieldindex]);
 						r.yh("fieldvalue#", sValuesArray[fieldindex]);

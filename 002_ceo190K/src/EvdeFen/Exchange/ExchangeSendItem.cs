@@ -38,11 +38,11 @@ namespace ceo190K {
 
       // Saving defaults to true when the input is absent, so callers must pass false to send
       // without keeping a copy.
-      bool saveItemToFolder = AL.tH(mirorel.nU("saveItemToFolder"), true);
+      bool saveItemToFolder = AL.ParseBool(mirorel.nU("saveItemToFolder"), true);
       string savedItemFolder = "";
       if (saveItemToFolder) {
         // An empty folder input falls back to SentItems.
-        string folder = AL.tN(mirorel.nU("saveditemfolder"), "SentItems");
+        string folder = AL.DefaultIfEmpty(mirorel.nU("saveditemfolder"), "SentItems");
         string checkFolder = folder.ToLower();
 
         // The three lookups accept the name whole, as the last entry or as the first entry, so

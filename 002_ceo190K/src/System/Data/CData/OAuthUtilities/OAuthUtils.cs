@@ -567,7 +567,7 @@ namespace System.Data.CData.OAuthUtilities {
 						Signer.T(CertStore);
 						Signer.m(CertStoreType);
 						Signer.r(CertStorePassword);
-						Signer.V(AL.tN(CertSubject, "*"));
+						Signer.V(AL.DefaultIfEmpty(CertSubject, "*"));
 						Signer.j();
 						Signature = Signer.p();
 					}
@@ -1093,7 +1093,7 @@ namespace System.Data.CData.OAuthUtilities {
 			HttpExchange HttpPostData = new HttpExchange(HttpConfigObj);
 
 			TextBuilder sb = new TextBuilder();
-			String data = ("grant_type=password&username=" + AL.ff(UN)+"&password=" + AL.ff(PW)+ ( (AL.fM(scope)) ? "" : ("&scope="+AL.ff(scope))));
+			String data = ("grant_type=password&username=" + AL.EscapeUrl(UN)+"&password=" + AL.EscapeUrl(PW)+ ( (AL.fM(scope)) ? "" : ("&scope="+AL.EscapeUrl(scope))));
 			sb.Append(data);
 
 			if(UsingBasicAuth) {
@@ -1102,17 +1102,17 @@ namespace System.Data.CData.OAuthUtilities {
 				if(!AL.fM(this.ConsumerKey)) {
 					// client_id and client_secret are encoded like username, password and
 					// scope.
-					sb.Append("&client_id=").Append(AL.ff(this.ConsumerKey));
+					sb.Append("&client_id=").Append(AL.EscapeUrl(this.ConsumerKey));
 				}
 				if(!AL.fM(this.ConsumerSecret)) {
-					sb.Append("&client_secret=").Append(AL.ff(this.ConsumerSecret));
+					sb.Append("&client_secret=").Append(AL.EscapeUrl(this.ConsumerSecret));
 				}
 			}
 
 			KeyCursor Iter = extraParams.GetKeyCursor();
 			while(Iter.MoveNext()) {
 				String Key = (String)Iter.Key();
-				sb.Append("&" + Key + "=" + AL.ff((string)extraParams.Get(Key)));
+				sb.Append("&" + Key + "=" + AL.EscapeUrl((string)extraParams.Get(Key)));
 			}
 			HttpPostData.r(sb.ToString());
 			HttpConfigObj.xi("application/x-www-form-urlencoded");
@@ -1161,7 +1161,7 @@ namespace System.Data.CData.OAuthUtilities {
 			if (version == OAUTH_VERSION_1) {
 				return AL.fO(value);
 			}
-			return AL.ff(value);
+			return AL.EscapeUrl(value);
 		}
 	} //ends OAuthUtils
 
