@@ -126,7 +126,7 @@ namespace ceo190K {
 				string column = restrictions != null && restrictions.Length > 3 ? restrictions[3] : null;
 				foreach (TableInfo info in w.GetTables(null, null, table)) {
 					foreach (ColumnInfo c in w.GetColumns(null, null, info.GetTableName())) {
-						if (AL.fM(column) || AL.EqualsIgnoreCase(column, c.GetColumnName())) {
+						if (AL.IsNullOrEmpty(column) || AL.EqualsIgnoreCase(column, c.GetColumnName())) {
 							result.Rows.Add(info.GetCatalogName(), info.GetSchemaName(), info.GetTableName(), c.GetColumnName(), c.GetOrdinal(), c.GetDataTypeName(), c.GetIsNullable(), c.GetIsReadonly());
 						}
 					}

@@ -129,7 +129,7 @@ namespace ceo190K {
 			if (Graph && parser.GetSelect() != null) {
 				// A page that names the next one (rows@next) is followed by a run for that page.
 				List<OperationItem> all = new List<OperationItem>(rows);
-				for (string next = Next(rows); !AL.fM(next); next = Next(rows)) {
+				for (string next = Next(rows); !AL.IsNullOrEmpty(next); next = Next(rows)) {
 					values.yc("rows@next", next);
 					rows = Data.RunProcedure(Procedure(GraphOperations + name), parser, values);
 					all.AddRange(rows);

@@ -228,7 +228,7 @@ namespace ceo190K {
 		}
 
 		internal ColumnInfo[] J(string catalog, string schema, string table, ColumnListingOptions options) {
-			if (!AL.fM(table)) {
+			if (!AL.IsNullOrEmpty(table)) {
 				return GetColumns(catalog, schema, table);
 			}
 			List<ColumnInfo> all = new List<ColumnInfo>();
@@ -299,7 +299,7 @@ namespace ceo190K {
 			}
 			List<TableInfo> found = new List<TableInfo>();
 			foreach (string name in tables.Keys) {
-				if (AL.fM(table) || StringHelpers.EqualsIgnoreCase(name, table)) {
+				if (AL.IsNullOrEmpty(table) || StringHelpers.EqualsIgnoreCase(name, table)) {
 					found.Add(new TableInfo(GetCatalogName(), GetSchemaName(), name, "TABLE", null, "", false, null));
 				}
 			}
@@ -332,7 +332,7 @@ namespace ceo190K {
 		}
 
 		private static TableInfo[] Named(TableInfo[] tables, string name) {
-			if (AL.fM(name)) {
+			if (AL.IsNullOrEmpty(name)) {
 				return tables;
 			}
 			return Array.FindAll(tables, t => StringHelpers.EqualsIgnoreCase(t.GetTableName(), name));
@@ -361,7 +361,7 @@ namespace ceo190K {
 			}
 			List<ColumnInfo> columns = new List<ColumnInfo>();
 			foreach (OperationItem row in RunGraph("LISTCOLUMNS", table)) {
-				if (!AL.fM(row.nX("TableName")) && !StringHelpers.EqualsIgnoreCase(row.nX("TableName"), table)) {
+				if (!AL.IsNullOrEmpty(row.nX("TableName")) && !StringHelpers.EqualsIgnoreCase(row.nX("TableName"), table)) {
 					continue;
 				}
 				RequestParameters extra = new RequestParameters();
@@ -374,7 +374,7 @@ namespace ceo190K {
 				bool key = AL.ParseBool(row.nX("IsKey"), false);
 				columns.Add(new ColumnInfo(columns.Count, null, GetCatalogName(), GetSchemaName(), table, null, row.nX("ColumnName"), null, DataTypeNames.A(type), AL.ParseInt(row.nX("ColumnSize"), 0),
 					AL.ParseInt(row.nX("NumericPrecision"), 0), AL.ParseInt(row.nX("NumericScale"), 0), type, false, true, false, AL.ParseBool(row.nX("IsNullable"), true), AL.ParseBool(row.nX("IsReadOnly"), false), key, false,
-					row.nX("Description"), AL.fM(row.nX("References")) ? null : row.nX("References"), extra));
+					row.nX("Description"), AL.IsNullOrEmpty(row.nX("References")) ? null : row.nX("References"), extra));
 			}
 			return graphColumns[table] = columns.ToArray();
 		}
@@ -404,7 +404,7 @@ namespace ceo190K {
 			List<SpInfo> found = new List<SpInfo>();
 			foreach (string key in ExchangeProviderConfig.I.Keys) {
 				string name = key.Substring(key.LastIndexOf('.') + 1);
-				if ((AL.fM(procedure) || StringHelpers.EqualsIgnoreCase(name, procedure)) && !found.Exists(p => StringHelpers.EqualsIgnoreCase(p.GetProcedureName(), name))) {
+				if ((AL.IsNullOrEmpty(procedure) || StringHelpers.EqualsIgnoreCase(name, procedure)) && !found.Exists(p => StringHelpers.EqualsIgnoreCase(p.GetProcedureName(), name))) {
 					found.Add(new SpInfo(GetCatalogName(), GetSchemaName(), name, "PROCEDURE", null, null));
 				}
 			}

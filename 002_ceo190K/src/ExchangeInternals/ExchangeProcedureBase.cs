@@ -85,7 +85,7 @@ namespace ceo190K {
 			List<string> ids = new List<string>();
 			foreach (OperationItem item in w.Ug(new FindItemOperation(), request)) {
 				foreach (string name in item.nO()) {
-					if (name.EndsWith(":itemid@id", StringComparison.OrdinalIgnoreCase) && !AL.fM(item.nX(name))) {
+					if (name.EndsWith(":itemid@id", StringComparison.OrdinalIgnoreCase) && !AL.IsNullOrEmpty(item.nX(name))) {
 						ids.Add(item.nX(name));
 					}
 				}
@@ -105,7 +105,7 @@ namespace ceo190K {
 			request.yh("fielduri#", "item:ItemId");
 			request.yh("fieldindex#", "");
 			foreach (OperationItem item in w.Ug(new GetItemOperation(), request)) {
-				if (!AL.fM(item.nX("ews:ChangeKey"))) {
+				if (!AL.IsNullOrEmpty(item.nX("ews:ChangeKey"))) {
 					return item.nX("ews:ChangeKey");
 				}
 			}
@@ -121,7 +121,7 @@ namespace ceo190K {
 			request.yh("fieldname#", "FolderChangeKey");
 			request.yh("fieldotherxpath#", "/Folders/Folder/FolderId@ChangeKey");
 			foreach (OperationItem item in w.Ug(new GetFolderOperation(), request)) {
-				if (!AL.fM(item.nX("ews:FolderChangeKey"))) {
+				if (!AL.IsNullOrEmpty(item.nX("ews:FolderChangeKey"))) {
 					return item.nX("ews:FolderChangeKey");
 				}
 			}

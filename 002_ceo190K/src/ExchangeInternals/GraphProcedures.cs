@@ -9,7 +9,7 @@ namespace ceo190K {
 		/// <summary>The Graph root of a connection: its Server, else the Graph service (v1.0); it ends in '/'.</summary>
 		public static string V(IDataConnection connection) {
 			string root = connection == null ? null : connection.GetConnectionProperty("Server");
-			if (AL.fM(root)) {
+			if (AL.IsNullOrEmpty(root)) {
 				root = "https://graph.microsoft.com/v1.0/";
 			}
 			return root.EndsWith("/") ? root : root + "/";
@@ -172,7 +172,7 @@ namespace ceo190K {
 		internal static OperationItem Outputs(OperationContext context) {
 			OperationItem outputs = new OperationItem();
 			AL.OW(context.qa(), outputs, true);
-			if (AL.fM(outputs.nX("scope"))) {
+			if (AL.IsNullOrEmpty(outputs.nX("scope"))) {
 				outputs.yc("scope", "https://graph.microsoft.com/.default offline_access");
 			}
 			return outputs;
@@ -211,7 +211,7 @@ namespace ceo190K {
 	internal class GraphDismissEventReminderProcedure : GraphJsonProcedure {
 		public override void gs() {
 			string eventId = w.nX("EventId");
-			if (AL.fM(eventId)) {
+			if (AL.IsNullOrEmpty(eventId)) {
 				throw GraphResources.K("500", "Column {0} is required", "EventId");
 			}
 			g = w.nX("url") + O + "events/" + Uri.EscapeDataString(eventId) + "/dismissReminder";
@@ -222,12 +222,12 @@ namespace ceo190K {
 	internal class GraphForwardMailProcedure : GraphJsonProcedure {
 		public override void gs() {
 			string messageId = w.nX("MessageId");
-			if (AL.fM(messageId)) {
+			if (AL.IsNullOrEmpty(messageId)) {
 				throw GraphResources.K("500", "Column {0} is required", "MessageId");
 			}
 			List<object> recipients = new List<object>();
 			foreach (string address in AL.mA(w.nX("ToRecipients"), ";")) {
-				if (!AL.fM(address.Trim())) {
+				if (!AL.IsNullOrEmpty(address.Trim())) {
 					recipients.Add(new Dictionary<string, object> { { "emailAddress", new Dictionary<string, object> { { "address", address.Trim() } } } });
 				}
 			}
@@ -240,11 +240,11 @@ namespace ceo190K {
 	/// <summary>ADDATTACHMENTS: adds a file (FileName with LocalFile or ContentBytes) to a message (MessageId) or an event (EventId).</summary>
 	internal class GraphAddAttachmentsProcedure : GraphJsonProcedure {
 		public override void gs() {
-			string owner = !AL.fM(w.nX("MessageId")) ? "messages/" + Uri.EscapeDataString(w.nX("MessageId")) : !AL.fM(w.nX("EventId")) ? "events/" + Uri.EscapeDataString(w.nX("EventId")) : null;
+			string owner = !AL.IsNullOrEmpty(w.nX("MessageId")) ? "messages/" + Uri.EscapeDataString(w.nX("MessageId")) : !AL.IsNullOrEmpty(w.nX("EventId")) ? "events/" + Uri.EscapeDataString(w.nX("EventId")) : null;
 			if (owner == null) {
 				throw GraphResources.K("500", "Column {0} is required", "MessageId");
 			}
-			string content = !AL.fM(w.nX("LocalFile")) ? AL.fN(AL.T(AL.A(dcy, w.nX("LocalFile")))) : w.nX("ContentBytes");
+			string content = !AL.IsNullOrEmpty(w.nX("LocalFile")) ? AL.fN(AL.T(AL.A(dcy, w.nX("LocalFile")))) : w.nX("ContentBytes");
 			Dictionary<string, object> body = new Dictionary<string, object> { { "@odata.type", "#microsoft.graph.fileAttachment" }, { "name", AL.DefaultIfEmpty(w.nX("FileName"), Path.GetFileName(w.nX("LocalFile"))) }, { "contentBytes", content } };
 			g = w.nX("url") + O + owner + "/attachments";
 			M = new JavaScriptSerializer().Serialize(body);
@@ -254,7 +254,7 @@ namespace ceo190K {
 	/// <summary>DOWNLOADATTACHMENTS: reads the attachments of a message or an event; with DownloadLocation each file is written there.</summary>
 	internal class GraphDownloadAttachmentsProcedure : GraphJsonProcedure {
 		public override void gs() {
-			string owner = !AL.fM(w.nX("MessageId")) ? "messages/" + Uri.EscapeDataString(w.nX("MessageId")) : !AL.fM(w.nX("EventId")) ? "events/" + Uri.EscapeDataString(w.nX("EventId")) : null;
+			string owner = !AL.IsNullOrEmpty(w.nX("MessageId")) ? "messages/" + Uri.EscapeDataString(w.nX("MessageId")) : !AL.IsNullOrEmpty(w.nX("EventId")) ? "events/" + Uri.EscapeDataString(w.nX("EventId")) : null;
 			if (owner == null) {
 				throw GraphResources.K("500", "Column {0} is required", "MessageId");
 			}
@@ -264,7 +264,7 @@ namespace ceo190K {
 
 		public override void gJ() {
 			string folder = w.nX("DownloadLocation");
-			if (!AL.fM(folder)) {
+			if (!AL.IsNullOrEmpty(folder)) {
 				Dictionary<string, object> answer = new JavaScriptSerializer().Deserialize<Dictionary<string, object>>(Q);
 				object value;
 				if (answer != null && answer.TryGetValue("value", out value) && value is object[]) {

@@ -84,7 +84,7 @@ namespace ceo190K {
 		/// <summary>The status code of the response.</summary>
 		public int W() { return statusCode; }
 		/// <summary>The status line of the response ("200 OK").</summary>
-		public string x() { return statusCode + (AL.fM(statusText) ? "" : " " + statusText); }
+		public string x() { return statusCode + (AL.IsNullOrEmpty(statusText) ? "" : " " + statusText); }
 		/// <summary>The headers of the response (lower-case names).</summary>
 		public OrderedNameMap F() { return responseHeaders; }
 		/// <summary>The cookies the response set.</summary>
@@ -140,7 +140,7 @@ namespace ceo190K {
 				using (Stream stream = response.GetResponseStream())
 				using (MemoryStream copy = new MemoryStream()) {
 					stream.CopyTo(copy);
-					if (!AL.fM(settings.localFile)) {
+					if (!AL.IsNullOrEmpty(settings.localFile)) {
 						File.WriteAllBytes(settings.localFile, copy.ToArray());
 					}
 					return copy.ToArray();
@@ -159,7 +159,7 @@ namespace ceo190K {
 					throw new WrappedOperationException(ex);
 				}
 				string text = Read(response);
-				throw OperationErrors.j(statusCode.ToString(CultureInfo.InvariantCulture), "HTTP error {0}: {1}", new object[] { statusCode, AL.fM(text) ? response.StatusDescription : Error(text) });
+				throw OperationErrors.j(statusCode.ToString(CultureInfo.InvariantCulture), "HTTP error {0}: {1}", new object[] { statusCode, AL.IsNullOrEmpty(text) ? response.StatusDescription : Error(text) });
 			}
 		}
 
@@ -174,7 +174,7 @@ namespace ceo190K {
 			for (int i = 1; i <= s.ns("messagepath"); i++) messages.Add(s.nX("messagepath#" + i));
 			for (int i = 1; i <= s.ns("codepath"); i++) codes.Add(s.nX("codepath#" + i));
 			string message = ResponseErrors.l(text, responseContentType.ToLower().Contains("json") ? "JSON" : "XML", "", "", AL.Qb(messages.ToArray()), AL.Qb(codes.ToArray()), null);
-			return AL.fM(message) ? text : message;
+			return AL.IsNullOrEmpty(message) ? text : message;
 		}
 
 		/// <summary>Keeps the status, headers and cookies of a response.</summary>
@@ -189,7 +189,7 @@ namespace ceo190K {
 				cookies.Put(cookie.Name, cookie.Value);
 			}
 			string setCookie = response.Headers["Set-Cookie"];
-			if (!AL.fM(setCookie) && response.Cookies.Count == 0) {
+			if (!AL.IsNullOrEmpty(setCookie) && response.Cookies.Count == 0) {
 				foreach (string part in setCookie.Split(',')) {
 					string pair = part.Split(';')[0];
 					int eq = pair.IndexOf('=');
@@ -220,7 +220,7 @@ namespace ceo190K {
 				}
 				// A SOAP fault comes back with status 500 and an XML body: the caller reads it.
 				string text = Read(response);
-				if (statusCode == 500 && !AL.fM(text) && responseContentType.ToLower().Contains("xml")) {
+				if (statusCode == 500 && !AL.IsNullOrEmpty(text) && responseContentType.ToLower().Contains("xml")) {
 					return text;
 				}
 				throw OperationErrors.j(statusCode.ToString(CultureInfo.InvariantCulture), "HTTP error {0}: {1}", new object[] { statusCode, response.StatusDescription });
@@ -251,11 +251,11 @@ namespace ceo190K {
 					encoded.Append(Uri.EscapeDataString(field.Key)).Append('=').Append(Uri.EscapeDataString(value));
 				}
 				payload = Encoding.UTF8.GetBytes(encoded.ToString());
-				if (AL.fM(contentType)) {
+				if (AL.IsNullOrEmpty(contentType)) {
 					contentType = "application/x-www-form-urlencoded";
 				}
 			}
-			if (AL.fM(method)) {
+			if (AL.IsNullOrEmpty(method)) {
 				method = payload != null ? "POST" : "GET";
 			}
 
@@ -266,7 +266,7 @@ namespace ceo190K {
 				request.Timeout = timeout * 1000;
 				request.ReadWriteTimeout = timeout * 1000;
 			}
-			if (!AL.fM(settings.accept)) {
+			if (!AL.IsNullOrEmpty(settings.accept)) {
 				request.Accept = settings.accept;
 			}
 			foreach (string name in settings.headers.Keys()) {
@@ -279,11 +279,11 @@ namespace ceo190K {
 			}
 			// Custom headers of the input (header:name#, header:value#).
 			for (int i = 1; i <= settings.settings.ns("header:name"); i++) {
-				if (!AL.fM(settings.settings.nX("header:name#" + i)) && !WebHeaderCollection.IsRestricted(settings.settings.nX("header:name#" + i))) {
+				if (!AL.IsNullOrEmpty(settings.settings.nX("header:name#" + i)) && !WebHeaderCollection.IsRestricted(settings.settings.nX("header:name#" + i))) {
 					request.Headers[settings.settings.nX("header:name#" + i)] = settings.settings.nX("header:value#" + i);
 				}
 			}
-			if (!AL.fM(settings.connectionId)) {
+			if (!AL.IsNullOrEmpty(settings.connectionId)) {
 				request.Headers["X-ConnectionId"] = settings.connectionId;
 			}
 			Authenticate(request);
@@ -307,12 +307,12 @@ namespace ceo190K {
 		private void Record(string method, byte[] payload, string response) {
 			string value;
 			string logfile = settings.settings.nX("logfile");
-			if (!AL.fM(logfile) && settings.config.TryGetValue("TransferredRequest", out value) && AL.EqualsIgnoreCase(value, "On")) {
+			if (!AL.IsNullOrEmpty(logfile) && settings.config.TryGetValue("TransferredRequest", out value) && AL.EqualsIgnoreCase(value, "On")) {
 				File.AppendAllText(logfile, method + " " + settings.url + Environment.NewLine
 					+ (payload == null ? "" : Encoding.UTF8.GetString(payload) + Environment.NewLine)
 					+ statusCode + " " + responseContentType + Environment.NewLine + response + Environment.NewLine);
 			}
-			if (settings.config.TryGetValue("RecordToFile", out value) && !AL.fM(value)) {
+			if (settings.config.TryGetValue("RecordToFile", out value) && !AL.IsNullOrEmpty(value)) {
 				File.WriteAllText(value, response);
 			}
 		}
@@ -331,12 +331,12 @@ namespace ceo190K {
 		private void Authenticate(HttpWebRequest request) {
 			OperationItem s = settings.settings;
 			string scheme = AL.DefaultIfEmpty(s.nX("authscheme"), "BASIC").ToUpperInvariant();
-			if (!AL.fM(settings.authorization)) {
+			if (!AL.IsNullOrEmpty(settings.authorization)) {
 				request.Headers[HttpRequestHeader.Authorization] = settings.authorization;
 				return;
 			}
 			string user = s.nX("user");
-			if (scheme == "NONE" || scheme == "OAUTH" || AL.fM(user)) {
+			if (scheme == "NONE" || scheme == "OAUTH" || AL.IsNullOrEmpty(user)) {
 				return;
 			}
 			string password = s.nX("password");
@@ -363,7 +363,7 @@ namespace ceo190K {
 		private void Certificate(HttpWebRequest request) {
 			OperationItem s = settings.settings;
 			string expected = AL.DefaultIfEmpty(s.nX("sslcert"), s.nX("sslservercert")).Trim();
-			if (AL.fM(expected)) {
+			if (AL.IsNullOrEmpty(expected)) {
 				return;
 			}
 			if (File.Exists(expected)) {
@@ -386,11 +386,11 @@ namespace ceo190K {
 		private void Proxy(HttpWebRequest request) {
 			OperationItem s = settings.settings;
 			string server = s.nX("proxy_server");
-			if (AL.fM(server)) {
+			if (AL.IsNullOrEmpty(server)) {
 				return;
 			}
 			WebProxy proxy = new WebProxy(server, AL.ParseInt(s.nX("proxy_port"), 80));
-			if (!AL.fM(s.nX("proxy_user"))) {
+			if (!AL.IsNullOrEmpty(s.nX("proxy_user"))) {
 				proxy.Credentials = new NetworkCredential(s.nX("proxy_user"), s.nX("proxy_password"));
 			}
 			request.Proxy = proxy;
@@ -417,7 +417,7 @@ namespace ceo190K {
 		public string B(HttpExchange request, string method, string charset) {
 			byte[] bytes = request.Bytes(method);
 			Encoding encoding = Encoding.UTF8;
-			if (!AL.fM(charset)) {
+			if (!AL.IsNullOrEmpty(charset)) {
 				try { encoding = Encoding.GetEncoding(charset); } catch (ArgumentException) { }
 			}
 			return last = encoding.GetString(bytes);

@@ -43,7 +43,7 @@ namespace ceo190K {
 		/// </summary>
 		public static SimpleList<PseudoColumn> C(string setting, string table) {
 			SimpleList<PseudoColumn> list = new SimpleList<PseudoColumn>();
-			if (AL.fM(setting)) {
+			if (AL.IsNullOrEmpty(setting)) {
 				return list;
 			}
 			foreach (string item in setting.Split(',')) {
@@ -298,7 +298,7 @@ namespace ceo190K {
 		/// <summary>The queries of a connection and with an id (null for any).</summary>
 		public static QueryStat[] r(string connectionId, string id) {
 			lock (queries) {
-				return queries.FindAll(s => (AL.fM(connectionId) || s.x == connectionId) && (AL.fM(id) || s.P == id)).ToArray();
+				return queries.FindAll(s => (AL.IsNullOrEmpty(connectionId) || s.x == connectionId) && (AL.IsNullOrEmpty(id) || s.P == id)).ToArray();
 			}
 		}
 	}

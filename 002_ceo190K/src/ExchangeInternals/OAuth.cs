@@ -24,7 +24,7 @@ namespace ceo190K {
 		internal static void z(IDataConnection connection, OperationItem outputs, string defaultClientId, string defaultClientSecret, string defaultCallbackUrl) {
 			outputs.yc("client_id", AL.DefaultIfEmpty(connection.GetConnectionProperty("OAuthClientId"), defaultClientId ?? ""));
 			outputs.yc("client_secret", AL.DefaultIfEmpty(connection.GetConnectionProperty("OAuthClientSecret"), defaultClientSecret ?? ""));
-			if (AL.fM(outputs.nX("callbackurl")) && !AL.fM(defaultCallbackUrl)) {
+			if (AL.IsNullOrEmpty(outputs.nX("callbackurl")) && !AL.IsNullOrEmpty(defaultCallbackUrl)) {
 				outputs.yc("callbackurl", defaultCallbackUrl);
 			}
 		}
@@ -38,7 +38,7 @@ namespace ceo190K {
 		public void R(OperationContext context) {
 			OperationItem input = context.qa();
 			string url = input.nX("OAuthAuthorizationUrl");
-			if (AL.fM(url)) {
+			if (AL.IsNullOrEmpty(url)) {
 				throw OAuthErrors.E("GetOAuthAuthorizationURL", "The OAuthAuthorizationUrl must be specified.");
 			}
 			StringBuilder query = new StringBuilder();
@@ -54,7 +54,7 @@ namespace ceo190K {
 		}
 
 		internal static void Append(StringBuilder query, string name, string value) {
-			if (AL.fM(value)) {
+			if (AL.IsNullOrEmpty(value)) {
 				return;
 			}
 			if (query.Length > 0) {

@@ -13,7 +13,7 @@ namespace ceo190K {
 			string name = "";
 			if (column != null) {
 				name = column.GetExtraInfo("other:internalcolumnname");
-				if (AL.fM(name)) {
+				if (AL.IsNullOrEmpty(name)) {
 					name = column.GetColumnName();
 				}
 			}
@@ -22,7 +22,7 @@ namespace ceo190K {
 
 		/// <summary>Whether a column belongs to the entity itself (it names no parent entity set).</summary>
 		public static bool x(ColumnInfo column) {
-			return AL.fM(column.GetExtraInfo("other:parententityset"));
+			return AL.IsNullOrEmpty(column.GetExtraInfo("other:parententityset"));
 		}
 
 		/// <summary>Adds an item to a comma list once (seen keeps the items added; null adds always).</summary>
@@ -113,15 +113,15 @@ namespace ceo190K {
 
 			if (value == null) {
 				value = "null";
-			} else if (!AL.fM(paramPrefix)) {
+			} else if (!AL.IsNullOrEmpty(paramPrefix)) {
 				value = paramPrefix + "'" + value + "'";
 			} else if (odataVersion >= 4) {
 				if (type.Equals("edm.date")) {
-					if (!AL.fM(value)) value = Date(value, useUTC).ToString(Net(dateFormat), CultureInfo.InvariantCulture);
+					if (!AL.IsNullOrEmpty(value)) value = Date(value, useUTC).ToString(Net(dateFormat), CultureInfo.InvariantCulture);
 				} else if (type.Equals("edm.datetimeoffset")) {
-					if (!AL.fM(value)) value = Date(value, useUTC).ToString(Net(dateTimeOffsetFormat), CultureInfo.InvariantCulture);
+					if (!AL.IsNullOrEmpty(value)) value = Date(value, useUTC).ToString(Net(dateTimeOffsetFormat), CultureInfo.InvariantCulture);
 				} else if (type.Equals("edm.timeofday")) {
-					if (!AL.fM(value)) value = Date(value, false).ToString("HH:mm:ss", CultureInfo.InvariantCulture);
+					if (!AL.IsNullOrEmpty(value)) value = Date(value, false).ToString("HH:mm:ss", CultureInfo.InvariantCulture);
 				} else if (type.Equals("edm.binary")) {
 					value = "binary'" + value + "'";
 				} else if (type.Equals("edm.duration")) {
@@ -134,11 +134,11 @@ namespace ceo190K {
 				}
 			} else {
 				if (type.Equals("edm.datetime")) {
-					if (!AL.fM(value)) value = "datetime'" + Date(value, useUTC).ToString(Net(AL.fM(customDateTimeFormat) ? dateTimeFormat : customDateTimeFormat), CultureInfo.InvariantCulture) + "'";
+					if (!AL.IsNullOrEmpty(value)) value = "datetime'" + Date(value, useUTC).ToString(Net(AL.IsNullOrEmpty(customDateTimeFormat) ? dateTimeFormat : customDateTimeFormat), CultureInfo.InvariantCulture) + "'";
 				} else if (type.Equals("edm.datetimeoffset")) {
-					if (!AL.fM(value)) value = "datetimeoffset'" + Date(value, useUTC).ToString(Net(dateTimeOffsetFormat), CultureInfo.InvariantCulture) + "'";
+					if (!AL.IsNullOrEmpty(value)) value = "datetimeoffset'" + Date(value, useUTC).ToString(Net(dateTimeOffsetFormat), CultureInfo.InvariantCulture) + "'";
 				} else if (type.Equals("edm.time")) {
-					if (!AL.fM(value)) value = "time'" + Date(value, false).ToString("HH:mm:ss", CultureInfo.InvariantCulture) + "'";
+					if (!AL.IsNullOrEmpty(value)) value = "time'" + Date(value, false).ToString("HH:mm:ss", CultureInfo.InvariantCulture) + "'";
 				} else if (type.Equals("edm.guid")) {
 					value = "guid'" + value + "'";
 				} else if (type.Equals("edm.int64")) {
@@ -179,9 +179,9 @@ namespace ceo190K {
 				props.Append(Xml(property, indent + "      ", odataVersion, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
 			}
 			return indent + "<entry xmlns:d=\"" + ns + (odataVersion >= 4 ? "/data" : "") + "\" xmlns:m=\"" + ns + "/metadata\"  xmlns=\"http://www.w3.org/2005/Atom\">\r\n"
-				+ (AL.fM(entry) ? "" : indent + "  <id>" + entry + "</id>\r\n")
-				+ (AL.fM(entityType) ? "" : indent + "  <category scheme=\"" + ns + "/scheme\" term=\"" + System.Security.SecurityElement.Escape(schemaNamespace + "." + entityType) + "\" />\r\n")
-				+ (AL.fM(editLink) ? "" : editLink + "\r\n")
+				+ (AL.IsNullOrEmpty(entry) ? "" : indent + "  <id>" + entry + "</id>\r\n")
+				+ (AL.IsNullOrEmpty(entityType) ? "" : indent + "  <category scheme=\"" + ns + "/scheme\" term=\"" + System.Security.SecurityElement.Escape(schemaNamespace + "." + entityType) + "\" />\r\n")
+				+ (AL.IsNullOrEmpty(editLink) ? "" : editLink + "\r\n")
 				+ indent + "  <content type=\"application/xml\">\r\n" + indent + "    <m:properties>\r\n" + props + indent + "    </m:properties>\r\n" + indent + "  </content>\r\n" + indent + "</entry>";
 		}
 
@@ -191,16 +191,16 @@ namespace ceo190K {
 		/// </summary>
 		public static string Y(string entry, string metadata, string indent, string schemaNamespace, string entityType, TypedHashtable<string, ODataColumn> properties, double odataVersion, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, bool excludeType, string customDateFormat, string requestType) {
 			TextBuilder props = new TextBuilder();
-			if (!excludeType && !AL.fM(entityType) && odataVersion >= 3) {
+			if (!excludeType && !AL.IsNullOrEmpty(entityType) && odataVersion >= 3) {
 				props.Append(indent + (odataVersion >= 4 ? "  \"@odata.type\": " + Quote("#" + schemaNamespace + "." + entityType) : "  \"odata.type\": " + Quote(schemaNamespace + "." + entityType)));
 			}
-			if (!AL.fM(entry)) {
+			if (!AL.IsNullOrEmpty(entry)) {
 				props.Append((props.Length() > 0 ? "," : "") + "\r\n" + indent + "  \"@odata.id\": " + Quote(entry));
 			}
 			foreach (ODataColumn property in Ordered(properties, requestType)) {
 				props.Append((props.Length() > 0 ? "," : "") + "\r\n").Append(Json(property, indent + "  ", odataVersion, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
 			}
-			return "{\r\n" + props + (!AL.fM(metadata) && props.Length() > 0 ? ",\r\n" : "") + (metadata ?? "") + "\r\n" + indent + "}";
+			return "{\r\n" + props + (!AL.IsNullOrEmpty(metadata) && props.Length() > 0 ? ",\r\n" : "") + (metadata ?? "") + "\r\n" + indent + "}";
 		}
 
 		private static List<ODataColumn> Ordered(TypedHashtable<string, ODataColumn> properties, string requestType) {
@@ -227,7 +227,7 @@ namespace ceo190K {
 		}
 
 		private static string DateText(string value, string type, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, string customDateFormat) {
-			string pattern = type == "Edm.Date" ? dateFormat : type == "Edm.DateTimeOffset" ? dateTimeOffsetFormat : type == "Edm.DateTime" ? (AL.fM(customDateFormat) ? dateTimeFormat : customDateFormat) : "HH:mm:ss";
+			string pattern = type == "Edm.Date" ? dateFormat : type == "Edm.DateTimeOffset" ? dateTimeOffsetFormat : type == "Edm.DateTime" ? (AL.IsNullOrEmpty(customDateFormat) ? dateTimeFormat : customDateFormat) : "HH:mm:ss";
 			return Date(value, false).ToString(Net(pattern), CultureInfo.InvariantCulture);
 		}
 
@@ -243,9 +243,9 @@ namespace ceo190K {
 			string type = property.h ?? "";
 			string value = property.k;
 			if (property.dgj || type.StartsWith("#Collection(") || type.StartsWith("Collection(")) {
-				return name + (AL.fM(value) ? "null" : value);
+				return name + (AL.IsNullOrEmpty(value) ? "null" : value);
 			}
-			if (AL.fM(value)) {
+			if (AL.IsNullOrEmpty(value)) {
 				return name + "null";
 			}
 			if (type == "Edm.Boolean") {
@@ -270,7 +270,7 @@ namespace ceo190K {
 				return indent + "<d:" + property.f + " m:type=\"" + (version >= 4 ? "#" : "") + type + "\">\r\n" + children + indent + "</d:" + property.f + ">\r\n";
 			}
 			string value = property.k;
-			if (AL.fM(value)) {
+			if (AL.IsNullOrEmpty(value)) {
 				return indent + "<d:" + property.f + " m:null=\"true\"/>\r\n";
 			}
 			if (type == "Edm.Boolean") {
@@ -288,7 +288,7 @@ namespace ceo190K {
 
 		/// <summary>A date pattern of the settings (Java style) as .NET reads it.</summary>
 		private static string Net(string pattern) {
-			return AL.fM(pattern) ? "yyyy-MM-dd'T'HH:mm:ss" : pattern.Replace("XXX", "zzz");
+			return AL.IsNullOrEmpty(pattern) ? "yyyy-MM-dd'T'HH:mm:ss" : pattern.Replace("XXX", "zzz");
 		}
 	}
 }

@@ -77,7 +77,7 @@ namespace ceo190K {
 				if (!(column is SqlFormulaColumn)) continue;
 				string name = column.GetColumnName();
 				string alias = column.GetAlias();
-				if (!AL.fM(alias) && places.ContainsKey(name) && !places.ContainsKey(alias)) {
+				if (!AL.IsNullOrEmpty(alias) && places.ContainsKey(name) && !places.ContainsKey(alias)) {
 					places.Put(alias, places.Get(name));
 				}
 			}
@@ -145,7 +145,7 @@ namespace ceo190K {
 			SqlCollection<SqlColumn> found = new SqlCollection<SqlColumn>();
 			if (statement.GetColumns() != null) {
 				foreach (SqlColumn column in statement.GetColumns()) {
-					if (StringHelpers.EqualsIgnoreCase(column.GetColumnName(), name) || (!AL.fM(alias) && StringHelpers.EqualsIgnoreCase(column.GetColumnName(), alias))) {
+					if (StringHelpers.EqualsIgnoreCase(column.GetColumnName(), name) || (!AL.IsNullOrEmpty(alias) && StringHelpers.EqualsIgnoreCase(column.GetColumnName(), alias))) {
 						found.Add(column);
 					}
 				}
@@ -163,7 +163,7 @@ namespace ceo190K {
 	internal static partial class GraphHelpers {
 		public static ColumnInfo E(IDataConnection connection, string table) {
 			foreach (ColumnInfo column in connection.GetColumns(null, null, table)) {
-				if (!AL.fM(column.GetExtraInfo("References"))) {
+				if (!AL.IsNullOrEmpty(column.GetExtraInfo("References"))) {
 					return column;
 				}
 			}
@@ -171,10 +171,10 @@ namespace ceo190K {
 		}
 
 		public static void I(OperationItem input) {
-			if (!AL.fM(input.nX("oauthaccesstoken"))) {
+			if (!AL.IsNullOrEmpty(input.nX("oauthaccesstoken"))) {
 				return;
 			}
-			if (!AL.fM(input.nX("OAuthRefreshToken")) && !AL.fM(input.nX("OAuthAccessTokenUrl"))) {
+			if (!AL.IsNullOrEmpty(input.nX("OAuthRefreshToken")) && !AL.IsNullOrEmpty(input.nX("OAuthAccessTokenUrl"))) {
 				OperationItem grant = new OperationItem();
 				AL.OW(input, grant, true);
 				grant.yc("granttype", "REFRESH");

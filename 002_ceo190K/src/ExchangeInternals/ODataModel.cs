@@ -109,7 +109,7 @@ namespace ceo190K {
 		public CharsetDecoder(string charset, ICharSink sink) {
 			Encoding encoding;
 			try {
-				encoding = Encoding.GetEncoding(AL.fM(charset) ? "utf-8" : charset.Trim('"'));
+				encoding = Encoding.GetEncoding(AL.IsNullOrEmpty(charset) ? "utf-8" : charset.Trim('"'));
 			} catch (ArgumentException) {
 				encoding = Encoding.UTF8;
 			}
@@ -139,7 +139,7 @@ namespace ceo190K {
 			request.Method(method);
 			request.xi(AL.DefaultIfEmpty(contentType, "application/json"));
 			request.u("application/json");
-			if (!AL.fM(context.nU("cookies"))) {
+			if (!AL.IsNullOrEmpty(context.nU("cookies"))) {
 				request.A("Cookie", context.nU("cookies").Replace("\r\n", "; "));
 			}
 			T = new HttpExchange(request);

@@ -24,11 +24,11 @@ namespace ceo190K {
 			w.yh("allowresourceurl", allowResourceUrl.ToString());
 			useSimpleNames = ddd.eP("UseSimpleNames", false);
 			entityBaseUrl = w.nX("url");
-			if (!AL.fM(entityBaseUrl) && !entityBaseUrl.EndsWith("/")) {
+			if (!AL.IsNullOrEmpty(entityBaseUrl) && !entityBaseUrl.EndsWith("/")) {
 				entityBaseUrl += "/";
 			}
 			w.yh("addHeadersToOutput", "true");
-			if (ddl && AL.fM(ddd.GetConnectionProperty("_sapcsrftoken"))) {
+			if (ddl && AL.IsNullOrEmpty(ddd.GetConnectionProperty("_sapcsrftoken"))) {
 				w.yq("header:name", "X-CSRF-Token");
 				w.yq("header:value", "Fetch");
 			}
@@ -41,23 +41,23 @@ namespace ceo190K {
 
 		public virtual void Ut(OperationItem row) {
 			string dataFormat = ddd.GetConnectionProperty("DataFormat");
-			if (AL.fM(contentType) && !AL.fM(row.nX("contenttype")) && (AL.fM(dataFormat) || AL.EqualsIgnoreCase(dataFormat, "AUTO"))) {
+			if (AL.IsNullOrEmpty(contentType) && !AL.IsNullOrEmpty(row.nX("contenttype")) && (AL.IsNullOrEmpty(dataFormat) || AL.EqualsIgnoreCase(dataFormat, "AUTO"))) {
 				contentType = row.nX("contenttype");
 			}
 			string kind = row.nX("kind");
 			string name = row.nX("name");
 			string title = AL.DefaultIfEmpty(row.nX("title"), name);
-			if (!seenNames.Contains(title) && !AL.fM(kind) && (kind.Equals("EntitySet") || kind.Equals("Singleton"))) {
+			if (!seenNames.Contains(title) && !AL.IsNullOrEmpty(kind) && (kind.Equals("EntitySet") || kind.Equals("Singleton"))) {
 				dcy.Ul("TableName", bL(useSimpleNames ? AL.fi(title) : title));
 				dcy.Ul("other:TableRealName", name);
 				string href = row.nX("href");
-				if (AL.fM(href)) {
+				if (AL.IsNullOrEmpty(href)) {
 					href = entityBaseUrl + AL.EscapeUrl(name);
 				}
 				dcy.Ul("other:TableHref", href);
 				dcy.Ul("other:TableKind", kind);
 				dcy.Ul("other:ContentType", contentType);
-				if (allowResourceUrl && !AL.fM(row.nX("href")) && AL.DefaultIfEmpty(ddd.GetConnectionProperty("Url"), "").Contains(row.nX("href"))) {
+				if (allowResourceUrl && !AL.IsNullOrEmpty(row.nX("href")) && AL.DefaultIfEmpty(ddd.GetConnectionProperty("Url"), "").Contains(row.nX("href"))) {
 					dcy.Ul("other:IsResourceURL", "true");
 					dcy.Ul("Description", "The ResourceUrl table.");
 				} else {
@@ -66,10 +66,10 @@ namespace ceo190K {
 				seenNames.Add(name);
 				dcy.qP();
 			}
-			if (!AL.fM(row.nX("_odataserviceurl"))) {
+			if (!AL.IsNullOrEmpty(row.nX("_odataserviceurl"))) {
 				ddd.SetConnectionProperty("_odataserviceurl", row.nX("_odataserviceurl"));
 			}
-			if (!AL.fM(row.nX("_odatatablefeeddata"))) {
+			if (!AL.IsNullOrEmpty(row.nX("_odatatablefeeddata"))) {
 				ddd.SetConnectionProperty("_odatatablefeeddata", row.nX("_odatatablefeeddata"));
 			}
 			S(ddl, ddd, row);

@@ -37,17 +37,17 @@ namespace ceo190K {
 			AL.OW(context.qa(), w, false);
 			AL.Oh(w, ODataErrorPaths.r, ODataErrorPaths.g);
 			ddd = (ExchangeDataConnection)context.nn("connection");
-			if (!AL.fM(ddd.GetConnectionProperty("DateTimeFormat"))) dateTimeFormat = ddd.GetConnectionProperty("DateTimeFormat");
-			if (!AL.fM(ddd.GetConnectionProperty("DateFormat"))) dateFormat = ddd.GetConnectionProperty("DateFormat");
-			if (!AL.fM(ddd.GetConnectionProperty("DateTimeOffsetFormat"))) dateTimeOffsetFormat = ddd.GetConnectionProperty("DateTimeOffsetFormat");
-			if (!AL.fM(ddd.GetConnectionProperty("ServerTimeZone"))) {
+			if (!AL.IsNullOrEmpty(ddd.GetConnectionProperty("DateTimeFormat"))) dateTimeFormat = ddd.GetConnectionProperty("DateTimeFormat");
+			if (!AL.IsNullOrEmpty(ddd.GetConnectionProperty("DateFormat"))) dateFormat = ddd.GetConnectionProperty("DateFormat");
+			if (!AL.IsNullOrEmpty(ddd.GetConnectionProperty("DateTimeOffsetFormat"))) dateTimeOffsetFormat = ddd.GetConnectionProperty("DateTimeOffsetFormat");
+			if (!AL.IsNullOrEmpty(ddd.GetConnectionProperty("ServerTimeZone"))) {
 				ddg = ddd.GetConnectionProperty("ServerTimeZone");
 				w.yh("convertToTimezone", ddg);
 			}
 			w.yh("datetimeoffsetformat", dateTimeOffsetFormat);
 			w.yh("datetimeformat", dateTimeFormat);
 			w.yh("dateformat", dateFormat);
-			if (AL.fM(X)) {
+			if (AL.IsNullOrEmpty(X)) {
 				X = ddd.GetConnectionProperty("Url") ?? "";
 				if (X.Length > 0 && !X.EndsWith("/")) {
 					X += "/";
@@ -65,14 +65,14 @@ namespace ceo190K {
 
 		/// <summary>The OData version: the connection's ODataVersion (unless AUTO), else the one detected, else what the service's metadata said, else 3.0.</summary>
 		protected internal string GetODataVersion() {
-			if (!AL.fM(dde)) return dde;
+			if (!AL.IsNullOrEmpty(dde)) return dde;
 			string version = ddd.GetConnectionProperty("ODataVersion");
-			if (!AL.fM(version) && !version.ToUpper().Equals("AUTO")) return version;
+			if (!AL.IsNullOrEmpty(version) && !version.ToUpper().Equals("AUTO")) return version;
 			version = ddd.GetConnectionProperty("_DetectedODataVersion");
-			if (!AL.fM(version)) return version;
+			if (!AL.IsNullOrEmpty(version)) return version;
 			string source = AL.DefaultIfEmpty(ddd.GetConnectionProperty("HTTPTestFile"), ddd.GetConnectionProperty("Url"));
 			version = ODataMetadataParser.r(source);
-			return AL.fM(version) || version == "-1.0" ? "3.0" : version;
+			return AL.IsNullOrEmpty(version) || version == "-1.0" ? "3.0" : version;
 		}
 
 		protected internal double W() {
@@ -86,7 +86,7 @@ namespace ceo190K {
 		/// <summary>The format of the table (other:ContentType), when it names one.</summary>
 		protected internal void T(OperationItem state, TableInfo table) {
 			string format = AL.DefaultIfEmpty(ddd.GetConnectionProperty("Format"), table == null ? "" : table.GetExtraInfo("other:ContentType"));
-			if (!AL.fM(format)) {
+			if (!AL.IsNullOrEmpty(format)) {
 				state.yh("format", format);
 			}
 		}
@@ -118,7 +118,7 @@ namespace ceo190K {
 				}
 			}
 			foreach (string[] key in keys) {
-				if (key[0].StartsWith("EvdeFen.") || AL.fM(key[2])) continue;
+				if (key[0].StartsWith("EvdeFen.") || AL.IsNullOrEmpty(key[2])) continue;
 				string literal = ODataLiterals.H(key[1], key[2], version, "", false, dateFormat, dateTimeFormat, dateTimeOffsetFormat, ddg, true);
 				builder.Append(builder.Length() == 0 ? href + "(" : ",");
 				builder.Append(keys.Count > 1 ? AL.EscapeUrl(key[0]) + "=" + literal : literal);
@@ -158,7 +158,7 @@ namespace ceo190K {
 						}
 					}
 				}
-				string root = AL.fM(rootName) ? null : rootName.ToLower();
+				string root = AL.IsNullOrEmpty(rootName) ? null : rootName.ToLower();
 				foreach (string name in places.Keys()) {
 					string[] prefixes = root != null
 						? new string[] { root + "_results_", root + "_", "link_inline_feed_entry_content_properties_", "link_inline_entry_content_properties_", "link_inline_feed_entry_properties_", "link_inline_entry_properties_" }
@@ -173,7 +173,7 @@ namespace ceo190K {
 			}
 			foreach (string name in dateTimeColumns) {
 				string text = output.nX(name);
-				if (!AL.fM(text) && places != null && places.ContainsKey(name)) {
+				if (!AL.IsNullOrEmpty(text) && places != null && places.ContainsKey(name)) {
 					DateTime date = DateTime.Parse(text, CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal | DateTimeStyles.AssumeUniversal);
 					TimeZoneInfo zone = TimeZoneInfo.FindSystemTimeZoneById(ddg);
 					((ObjectList)output.nt())[Convert.ToInt32(places.Get(name))] = TimeZoneInfo.ConvertTimeFromUtc(date, zone).ToString("yyyy-MM-dd'T'HH:mm:ss", CultureInfo.InvariantCulture);
@@ -183,7 +183,7 @@ namespace ceo190K {
 				foreach (object key in extras.Keys) {
 					dcy.Ul((string)key, extras.Get((string)key));
 				}
-				if (!AL.fM(nextLink) && hasMore) {
+				if (!AL.IsNullOrEmpty(nextLink) && hasMore) {
 					dcy.Ul("rows@next", count + "|" + nextLink);
 				}
 			}
@@ -200,7 +200,7 @@ namespace ceo190K {
 			}
 			foreach (ColumnInfo column in columns) {
 				string name = column.GetExtraInfo("other:internalcolumnname");
-				if (AL.fM(name) || name.IndexOf("EvdeFen.") == 0 || AL.ParseBool(column.GetExtraInfo("other:isnavigation"), false)) continue;
+				if (AL.IsNullOrEmpty(name) || name.IndexOf("EvdeFen.") == 0 || AL.ParseBool(column.GetExtraInfo("other:isnavigation"), false)) continue;
 				name = name.Replace(".", "_").Replace("/", "_");
 				if (StringHelpers.EqualsIgnoreCase(name, column.GetColumnName())) continue;
 				name = name.ToLower();
@@ -225,7 +225,7 @@ namespace ceo190K {
 			string url = baseUrl + tableName;
 			TableInfo table = QueryHelpers.Y(context, tableName, strict);
 			string href = table == null ? null : table.GetExtraInfo("other:TableHref");
-			if (!AL.fM(href)) {
+			if (!AL.IsNullOrEmpty(href)) {
 				url = href.ToLower().StartsWith("http://") || href.ToLower().StartsWith("https://") ? href : baseUrl + href;
 			}
 			return url;
@@ -241,11 +241,11 @@ namespace ceo190K {
 			}
 			bool supportsExpand = AL.ParseBool(connection.GetConnectionProperty("SupportsExpand"), true);
 			foreach (ColumnInfo column in columns) {
-				if (AL.fM(column.GetExtraInfo("other:parententityset")) || !column.GetIsKey()) continue;
+				if (AL.IsNullOrEmpty(column.GetExtraInfo("other:parententityset")) || !column.GetIsKey()) continue;
 				ODataColumn key = new ODataColumn(column);
 				key.IsKey = true;
 				keys.Put(key.Name, key);
-				if (AL.fM(QueryHelpers.Tv(statement.GetCriteria(), key.Name))) {
+				if (AL.IsNullOrEmpty(QueryHelpers.Tv(statement.GetCriteria(), key.Name))) {
 					if (!supportsExpand) {
 						throw ODataResources.CreateError("ODataQuery", "A value for {0} must be specified in the query.", key.Name);
 					}
@@ -264,7 +264,7 @@ namespace ceo190K {
 				for (int h = 1; h <= request.ns("odata:header_name"); h++) {
 					if (!StringHelpers.EqualsIgnoreCase(responseValue, request.nX("odata:header_name#" + h))) continue;
 					string headerValue = request.nX("odata:header_value#" + h);
-					if (AL.fM(headerValue)) {
+					if (AL.IsNullOrEmpty(headerValue)) {
 						query.SetLength(0);
 						break;
 					}
@@ -283,17 +283,17 @@ namespace ceo190K {
 
 		/// <summary>Keeps what a response's headers give the connection: the CSRF token, the cookies, the OData version.</summary>
 		public static void S(bool refresh, ExchangeDataConnection connection, OperationItem response) {
-			if ((!refresh || !AL.fM(connection.GetConnectionProperty("_sapcsrftoken"))) && !AL.fM(connection.GetConnectionProperty("_DetectedODataVersion")) || response.ns("odata:header_name") == 0) {
+			if ((!refresh || !AL.IsNullOrEmpty(connection.GetConnectionProperty("_sapcsrftoken"))) && !AL.IsNullOrEmpty(connection.GetConnectionProperty("_DetectedODataVersion")) || response.ns("odata:header_name") == 0) {
 				return;
 			}
 			for (int index = 1; index <= response.ns("odata:header_name"); index++) {
 				string name = response.nX("odata:header_name#" + index);
 				string value = response.nX("odata:header_value#" + index);
-				if (AL.fM(connection.GetConnectionProperty("_sapcsrftoken")) && StringHelpers.EqualsIgnoreCase(name, "X-CSRF-Token")) {
+				if (AL.IsNullOrEmpty(connection.GetConnectionProperty("_sapcsrftoken")) && StringHelpers.EqualsIgnoreCase(name, "X-CSRF-Token")) {
 					connection.SetConnectionProperty("_sapcsrftoken", value);
-				} else if (AL.fM(connection.GetConnectionProperty("_sapcookie")) && StringHelpers.EqualsIgnoreCase(name, "cookies")) {
+				} else if (AL.IsNullOrEmpty(connection.GetConnectionProperty("_sapcookie")) && StringHelpers.EqualsIgnoreCase(name, "cookies")) {
 					connection.SetConnectionProperty("_sapcookie", value);
-				} else if (AL.fM(connection.GetConnectionProperty("_DetectedODataVersion")) && (StringHelpers.EqualsIgnoreCase(name, "OData-Version") || StringHelpers.EqualsIgnoreCase(name, "DataServiceVersion"))) {
+				} else if (AL.IsNullOrEmpty(connection.GetConnectionProperty("_DetectedODataVersion")) && (StringHelpers.EqualsIgnoreCase(name, "OData-Version") || StringHelpers.EqualsIgnoreCase(name, "DataServiceVersion"))) {
 					connection.SetConnectionProperty("_DetectedODataVersion", value.IndexOf(';') > -1 ? StringHelpers.Substring(value, 0, value.IndexOf(';')) : value);
 				}
 			}
@@ -304,13 +304,13 @@ namespace ceo190K {
 			if (schema.B.ContainsKey(name)) {
 				return schema.B.Get(name);
 			}
-			if (!AL.fM(schema.C) && name.StartsWith(schema.C + ".")) {
+			if (!AL.IsNullOrEmpty(schema.C) && name.StartsWith(schema.C + ".")) {
 				string shortName = StringHelpers.Substring(name, schema.C.Length + 1);
 				return schema.B.Get(schema.I + "." + shortName);
 			}
-			if (!AL.fM(schema.I) && name.StartsWith(schema.I + ".")) {
+			if (!AL.IsNullOrEmpty(schema.I) && name.StartsWith(schema.I + ".")) {
 				string shortName = StringHelpers.Substring(name, schema.I.Length + 1);
-				return AL.fM(schema.C) ? null : schema.B.Get(schema.C + "." + shortName);
+				return AL.IsNullOrEmpty(schema.C) ? null : schema.B.Get(schema.C + "." + shortName);
 			}
 			return null;
 		}

@@ -183,17 +183,17 @@ namespace ceo190K {
 		public static string l(string content, string format, string messagePrefix, string codePrefix, string messagePaths, string codePaths, string status) {
 			Dictionary<string, string> values = Values(content, format);
 			string message = First(values, messagePaths);
-			if (AL.fM(message)) {
+			if (AL.IsNullOrEmpty(message)) {
 				return "";
 			}
 			string code = First(values, codePaths);
-			return (AL.fM(code) ? "" : code + ": ") + message;
+			return (AL.IsNullOrEmpty(code) ? "" : code + ": ") + message;
 		}
 
 		private static string First(Dictionary<string, string> values, string paths) {
 			string value;
 			foreach (string path in AL.mm(paths, true)) {
-				if (values.TryGetValue(path, out value) && !AL.fM(value)) {
+				if (values.TryGetValue(path, out value) && !AL.IsNullOrEmpty(value)) {
 					return value;
 				}
 			}
@@ -202,7 +202,7 @@ namespace ceo190K {
 
 		private static Dictionary<string, string> Values(string content, string format) {
 			Dictionary<string, string> values = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
-			if (AL.fM(content)) {
+			if (AL.IsNullOrEmpty(content)) {
 				return values;
 			}
 			if (AL.EqualsIgnoreCase(format, "JSON") || content.TrimStart().StartsWith("{")) {
@@ -266,7 +266,7 @@ namespace ceo190K {
 
 		/// <summary>Takes a token the context holds when the settings gave none.</summary>
 		public void jN(OperationContext context) {
-			if (AL.fM(token)) {
+			if (AL.IsNullOrEmpty(token)) {
 				token = AL.DefaultIfEmpty(context.nU("oauthaccesstoken"), context.nU("token"));
 			}
 		}
@@ -282,7 +282,7 @@ namespace ceo190K {
 	/// </summary>
 	internal static class OAuthSigner {
 		public static void I(OperationItem settings) {
-			if (AL.fM(settings.nX("oauthaccesstoken")) && !AL.fM(settings.nX("token"))) {
+			if (AL.IsNullOrEmpty(settings.nX("oauthaccesstoken")) && !AL.IsNullOrEmpty(settings.nX("token"))) {
 				settings.yc("oauthaccesstoken", settings.nX("token"));
 			}
 		}
@@ -297,7 +297,7 @@ namespace ceo190K {
 			parameters["oauth_signature_method"] = "HMAC-SHA1";
 			parameters["oauth_timestamp"] = ((long)(DateTime.UtcNow - new DateTime(1970, 1, 1)).TotalSeconds).ToString(CultureInfo.InvariantCulture);
 			parameters["oauth_version"] = "1.0";
-			if (!AL.fM(oauth.token)) {
+			if (!AL.IsNullOrEmpty(oauth.token)) {
 				parameters["oauth_token"] = oauth.token;
 			}
 			Uri uri = new Uri(url);
@@ -305,7 +305,7 @@ namespace ceo190K {
 			if (uri.Query.Length > 1) {
 				pairs.AddRange(uri.Query.Substring(1).Split('&'));
 			}
-			if (AL.EqualsIgnoreCase(oauth.contentType, "application/x-www-form-urlencoded") && !AL.fM(oauth.body)) {
+			if (AL.EqualsIgnoreCase(oauth.contentType, "application/x-www-form-urlencoded") && !AL.IsNullOrEmpty(oauth.body)) {
 				pairs.AddRange(oauth.body.Split('&'));
 			}
 			List<string> all = new List<string>();

@@ -16,7 +16,7 @@ namespace ceo190K {
 			r.yh("foldername", base.c.ToLower());
 
 			string inserts = U.p();
-			if (AL.fM(inserts) || inserts.Equals("|")) {
+			if (AL.IsNullOrEmpty(inserts) || inserts.Equals("|")) {
 				throw new OperationException("ExchangeError", "You must specify column(s) to insert");
 			}
 			string[] names = U.V().ToArray(typeof(string));
@@ -25,7 +25,7 @@ namespace ceo190K {
 				int index = m(names, column.GetColumnName());
 				if (index > -1) {
 					string xpath = column.GetExtraInfo("other:XPath");
-					xpath = AL.fM(xpath) ? ExchangeProcedureBase.N(base.c) + "/" + names[index] : xpath;
+					xpath = AL.IsNullOrEmpty(xpath) ? ExchangeProcedureBase.N(base.c) + "/" + names[index] : xpath;
 					r.yh("fieldotherxpath#", xpath);
 					r.yh("fieldotherindex#", AL.DefaultIfEmpty(column.GetExtraInfo("other:FieldIndex"), ""));
 					r.yh("fieldname#", names[index]);
@@ -34,7 +34,7 @@ namespace ceo190K {
 			}
 			// A ParentFolderId among the values names the folder the item is created in.
 			string parentFolderId = U.G();
-			if (!AL.fM(parentFolderId)) {
+			if (!AL.IsNullOrEmpty(parentFolderId)) {
 				r.yh("folderid", parentFolderId);
 			}
 			e.Clear();
@@ -52,8 +52,8 @@ namespace ceo190K {
 		}
 
 		public void Ut(OperationItem result) {
-			if (!AL.fM(result.nX("ItemId"))) context.Ul("ItemId", result.nX("ItemId"));
-			if (!AL.fM(result.nX("ChangeKey"))) context.Ul("ChangeKey", result.nX("ChangeKey"));
+			if (!AL.IsNullOrEmpty(result.nX("ItemId"))) context.Ul("ItemId", result.nX("ItemId"));
+			if (!AL.IsNullOrEmpty(result.nX("ChangeKey"))) context.Ul("ChangeKey", result.nX("ChangeKey"));
 			context.Ul("@affectedrows", "1");
 			context.qP();
 		}
@@ -73,16 +73,16 @@ namespace ceo190K {
 			r.yh("foldername", base.c.ToLower());
 
 			string itemIds = context.nU("ItemId");
-			if (AL.fM(itemIds)) {
+			if (AL.IsNullOrEmpty(itemIds)) {
 				itemIds = x(base.c, U.B(r));
 			}
-			if (AL.fM(itemIds)) {
+			if (AL.IsNullOrEmpty(itemIds)) {
 				return;
 			}
 			string changeKey = U.j();
 			foreach (string itemId in AL.OE(itemIds, true, ',')) {
 				r.yc("itemid", itemId);
-				r.yc("itemchangekey", AL.fM(changeKey) ? this.j(base.c, itemId) : changeKey);
+				r.yc("itemchangekey", AL.IsNullOrEmpty(changeKey) ? this.j(base.c, itemId) : changeKey);
 				context.ci(new DeleteItemOperation(), r, this);
 			}
 		}

@@ -131,7 +131,7 @@ namespace ceo190K {
 			if (value == null || value.IsNull()) {
 				return "";
 			}
-			return AL.fM(dateFormat) ? value.GetValueAsString() : value.GetValueAsString(dateFormat);
+			return AL.IsNullOrEmpty(dateFormat) ? value.GetValueAsString() : value.GetValueAsString(dateFormat);
 		}
 
 		/// <summary>

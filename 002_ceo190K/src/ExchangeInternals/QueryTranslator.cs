@@ -107,26 +107,26 @@ namespace ceo190K {
 		/// </summary>
 		public static bool Y(IDataConnection connection, string url) {
 			string setting = connection.GetConnectionProperty("ApplyTransformations");
-			return !AL.fM(setting) ? Transformations(setting) : ODataMetadataParser.S(Source(connection, url));
+			return !AL.IsNullOrEmpty(setting) ? Transformations(setting) : ODataMetadataParser.S(Source(connection, url));
 		}
 		public static bool K(IDataConnection connection, string url) {
 			string setting = connection.GetConnectionProperty("ApplyTransformations");
-			return !AL.fM(setting) ? Transformations(setting) : ODataMetadataParser.T(Source(connection, url));
+			return !AL.IsNullOrEmpty(setting) ? Transformations(setting) : ODataMetadataParser.T(Source(connection, url));
 		}
 		public static bool G(IDataConnection connection, string url) {
 			string setting = connection.GetConnectionProperty("ApplyTransformations");
-			return !AL.fM(setting) ? Transformations(setting) : ODataMetadataParser.m(Source(connection, url));
+			return !AL.IsNullOrEmpty(setting) ? Transformations(setting) : ODataMetadataParser.m(Source(connection, url));
 		}
 
 		/// <summary>The aggregate functions sent to the service: the AggregationFormulas setting, else the defaults.</summary>
 		public static string[] Y(IDataConnection connection) {
 			string formulas = connection.GetConnectionProperty("AggregationFormulas");
-			return AL.fM(formulas) ? dcu : AL.mm(formulas, true);
+			return AL.IsNullOrEmpty(formulas) ? dcu : AL.mm(formulas, true);
 		}
 
 		private static string Source(IDataConnection connection, string url) {
 			string file = connection.GetConnectionProperty("HTTPTestFile");
-			return AL.fM(file) ? url : file;
+			return AL.IsNullOrEmpty(file) ? url : file;
 		}
 
 		private static bool Transformations(string value) {

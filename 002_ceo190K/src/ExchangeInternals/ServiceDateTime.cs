@@ -32,7 +32,7 @@ namespace ceo190K {
 		}
 		/// <summary>Writes the value in a format; an empty format gives the ISO form.</summary>
 		public string yj(string format) {
-			if (AL.fM(format)) {
+			if (AL.IsNullOrEmpty(format)) {
 				return ToString();
 			}
 			return value.UtcDateTime.ToString(format.Replace("'T'", "\\T").Replace("Z", "\\Z"), CultureInfo.InvariantCulture);

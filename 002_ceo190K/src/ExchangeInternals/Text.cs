@@ -59,7 +59,7 @@ namespace ceo190K {
 	/// The part's string, number, file and item helpers, under the short names its callers use.
 	/// </summary>
 	internal static partial class AL {
-		public static bool fM(string value) {
+		public static bool IsNullOrEmpty(string value) {
 			return value == null || value.Length == 0;
 		}
 		/// <summary>A text escaped for a URL (a query option's value).</summary>
@@ -75,10 +75,10 @@ namespace ceo190K {
 			return string.Equals(a, b, StringComparison.OrdinalIgnoreCase);
 		}
 		public static string DefaultIfEmpty(string value, string defaultValue) {
-			return fM(value) ? defaultValue : value;
+			return IsNullOrEmpty(value) ? defaultValue : value;
 		}
 		public static bool ParseBool(string value, bool defaultValue) {
-			if (fM(value)) {
+			if (IsNullOrEmpty(value)) {
 				return defaultValue;
 			}
 			value = value.Trim();
@@ -92,7 +92,7 @@ namespace ceo190K {
 		}
 		public static int ParseInt(string value, int defaultValue) {
 			int result;
-			if (!fM(value) && int.TryParse(value.Trim(), NumberStyles.Integer, CultureInfo.InvariantCulture, out result)) {
+			if (!IsNullOrEmpty(value) && int.TryParse(value.Trim(), NumberStyles.Integer, CultureInfo.InvariantCulture, out result)) {
 				return result;
 			}
 			return defaultValue;
@@ -101,7 +101,7 @@ namespace ceo190K {
 			return int.Parse(value.Trim(), CultureInfo.InvariantCulture);
 		}
 		public static bool QJ(string value) {
-			if (fM(value)) {
+			if (IsNullOrEmpty(value)) {
 				return false;
 			}
 			foreach (char c in value) {
@@ -246,7 +246,7 @@ namespace ceo190K {
 		/// <summary>Copies every attribute of one item into another; overwrite replaces values already there.</summary>
 		public static void OW(OperationItem source, OperationItem target, bool overwrite) {
 			foreach (string name in source.nO()) {
-				if (overwrite || fM(target.nX(name))) {
+				if (overwrite || IsNullOrEmpty(target.nX(name))) {
 					target.yc(name, source.nX(name));
 				}
 			}

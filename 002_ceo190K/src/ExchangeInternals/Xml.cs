@@ -61,7 +61,7 @@ namespace ceo190K {
 			rows = new SimpleList<OperationItem>();
 			XmlDocument document = new XmlDocument();
 			document.LoadXml(xml);
-			string path = AL.fM(repeatPath) ? rowPath : repeatPath;
+			string path = AL.IsNullOrEmpty(repeatPath) ? rowPath : repeatPath;
 			foreach (XmlElement row in Select(document, path)) {
 				OperationItem item = new OperationItem();
 				if (mappings != null) {
@@ -87,7 +87,7 @@ namespace ceo190K {
 		}
 
 		private string Name(string name) {
-			if (AL.fM(prefix) || name.IndexOf(':') >= 0) {
+			if (AL.IsNullOrEmpty(prefix) || name.IndexOf(':') >= 0) {
 				return name;
 			}
 			return prefix + ":" + name;
@@ -231,10 +231,10 @@ namespace ceo190K {
 			}
 			List<XmlElement> elements = null;
 			string[] steps = Steps(path);
-			string[] currentRowSteps = Steps(AL.fM(repeatPath) ? rowPath : repeatPath);
+			string[] currentRowSteps = Steps(AL.IsNullOrEmpty(repeatPath) ? rowPath : repeatPath);
 			XmlElement start = row;
 			string[] baseSteps = currentRowSteps;
-			if (!StartsWith(steps, baseSteps) && !AL.fM(repeatPath) && StartsWith(steps, Steps(rowPath))) {
+			if (!StartsWith(steps, baseSteps) && !AL.IsNullOrEmpty(repeatPath) && StartsWith(steps, Steps(rowPath))) {
 				baseSteps = Steps(rowPath);
 				start = row;
 				for (int i = currentRowSteps.Length; i > baseSteps.Length && start != null; i--) {

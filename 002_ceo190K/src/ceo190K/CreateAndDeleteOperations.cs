@@ -24,11 +24,11 @@ namespace ceo190K {
 			// A parent folder id takes precedence over a parent folder name. The name is
 			// lowercased before it is passed on. If neither is given, the request is rejected
 			// before anything is sent.
-			flag = AL.fM( parentFolderId );
+			flag = AL.IsNullOrEmpty( parentFolderId );
 			if ( !flag ) {
 				parentFolderXml = this.C( parentFolderId, false, O.nU( "platform" ) );
 			} else {
-				flag = AL.fM( parentFolderName );
+				flag = AL.IsNullOrEmpty( parentFolderName );
 				if ( !flag ) {
 					parentFolderXml = this.C( parentFolderName.ToLower(), true, O.nU( "platform" ) );
 				} else {
@@ -101,7 +101,7 @@ namespace ceo190K {
 					// errors thrown above. If the response text contains a SOAP fault, the fault
 					// code and fault string replace the original exception. Either way the error
 					// is wrapped in WrappedOperationException.
-					flag = AL.fM( response ) || !( response.IndexOf( "<s:Fault>" ) > -1 );
+					flag = AL.IsNullOrEmpty( response ) || !( response.IndexOf( "<s:Fault>" ) > -1 );
 					if ( !flag ) {
 						mappings.Put( "/Envelope/Body/Fault/faultcode", "ResponseCode" );
 						mappings.Put( "/Envelope/Body/Fault/faultstring", "MessageText" );
@@ -144,7 +144,7 @@ namespace ceo190K {
 					}
 					// A non-empty fieldotherxpath replaces the entire path built so far, including
 					// any appended field name.
-					flag = AL.fM( otherXPath );
+					flag = AL.IsNullOrEmpty( otherXPath );
 					if ( !flag ) {
 						path = this.u( basePath, otherXPath, otherIndex );
 					}
@@ -170,7 +170,7 @@ namespace ceo190K {
 					// {key} is dropped from the element path. The key value is written separately
 					// as an @Key attribute on the element just before the marker.
 					xml.Set( path.Replace( "{key}", "" ), O.Un( "fieldvalue", index ) );
-					flag = AL.fM( otherIndex );
+					flag = AL.IsNullOrEmpty( otherIndex );
 					if ( !flag ) {
 						flag = path.IndexOf( "{key}" ) <= -1;
 						if ( !flag ) {
@@ -222,7 +222,7 @@ namespace ceo190K {
 			folderId = O.nU( "folderid" );
 			// An explicit folder id wins. Otherwise the folder name is sent as a distinguished
 			// folder id as given, with no validation.
-			if ( !AL.fM( folderId ) ) {
+			if ( !AL.IsNullOrEmpty( folderId ) ) {
 				string idTemplate = "<t:FolderId Id=\"{0}\"/>";
 				string[] idValues = new string[ 1 ] {
 					folderId
@@ -312,7 +312,7 @@ namespace ceo190K {
 					output.m( response );
 					output.I();
 				} catch ( System.Exception error ) {
-					flag = AL.fM( response ) || !( response.IndexOf( "<s:Fault>" ) > -1 );
+					flag = AL.IsNullOrEmpty( response ) || !( response.IndexOf( "<s:Fault>" ) > -1 );
 					if ( !flag ) {
 						mappings.Put( "/Envelope/Body/Fault/faultcode", "ResponseCode" );
 						mappings.Put( "/Envelope/Body/Fault/faultstring", "MessageText" );
@@ -347,7 +347,7 @@ namespace ceo190K {
 					if ( !flag ) {
 						path = path + "/" + fieldName;
 					}
-					flag = AL.fM( otherXPath );
+					flag = AL.IsNullOrEmpty( otherXPath );
 					if ( !flag ) {
 						path = this.u( basePath, otherXPath, otherIndex );
 					}
@@ -384,7 +384,7 @@ namespace ceo190K {
 					}
 					xml.Set( path.Replace( "{key}", "" ), O.Un( "fieldvalue", index ) );
 					usedPaths.Add( path );
-					flag = AL.fM( otherIndex );
+					flag = AL.IsNullOrEmpty( otherIndex );
 					if ( !flag ) {
 						// A Key attribute is written at most once per element. Its path is
 						// recorded in usedPaths so that later fields sharing the same keyed
@@ -441,7 +441,7 @@ namespace ceo190K {
 			string result;
 			bool flag = !folderName.Equals( "calendar" );
 			if ( !flag ) {
-				flag = !AL.fM( sendInvitations );
+				flag = !AL.IsNullOrEmpty( sendInvitations );
 				if ( !flag ) {
 					sendInvitations = "SendToNone";
 				}
@@ -546,7 +546,7 @@ namespace ceo190K {
 					output.m( response );
 					output.I();
 				} catch ( System.Exception error ) {
-					flag = AL.fM( response ) || !( response.IndexOf( "<s:Fault>" ) > -1 );
+					flag = AL.IsNullOrEmpty( response ) || !( response.IndexOf( "<s:Fault>" ) > -1 );
 					if ( !flag ) {
 						mappings.Put( "/Envelope/Body/Fault/faultcode", "ResponseCode" );
 						mappings.Put( "/Envelope/Body/Fault/faultstring", "MessageText" );

@@ -72,7 +72,7 @@ namespace ceo190K {
                     // Any failure, including the OperationException thrown just above, lands here. When the body
                     // holds a SOAP fault, the fault code and string replace the original
                     // exception, and the result is always wrapped in WrappedOperationException.
-                    if (!AL.fM(response) && response.IndexOf("<s:Fault>") > -1) {
+                    if (!AL.IsNullOrEmpty(response) && response.IndexOf("<s:Fault>") > -1) {
                         mappings.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
                         mappings.Put("/Envelope/Body/Fault/faultstring", "MessageText");
                         parser.o("");
@@ -97,7 +97,7 @@ namespace ceo190K {
             string attributes = "DeleteType=\"" + System.Security.SecurityElement.Escape(deleteType) + "\"";
             // An empty SendCancellationsMode falls back to SendToNone, so deleting a meeting sends
             // no cancellations unless asked.
-            string cancellations = AL.fM(O.nU("SendCancellationsMode")) ? " SendMeetingCancellations=\"SendToNone\"" : " SendMeetingCancellations=\"" + System.Security.SecurityElement.Escape(O.nU("SendCancellationsMode")) + "\"";
+            string cancellations = AL.IsNullOrEmpty(O.nU("SendCancellationsMode")) ? " SendMeetingCancellations=\"SendToNone\"" : " SendMeetingCancellations=\"" + System.Security.SecurityElement.Escape(O.nU("SendCancellationsMode")) + "\"";
             // The value is spelled "Occurence" with one r, and it goes into the request exactly as
             // written here.
             string taskOccurrences = " AffectedTaskOccurrences=\"SpecifiedOccurenceOnly\"";

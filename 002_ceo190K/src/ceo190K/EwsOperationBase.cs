@@ -24,7 +24,7 @@ namespace ceo190K
         {
             OperationItem webDataBaseProperties = O.qa();
             this.m = new HttpRequestSettings(webDataBaseProperties);
-            if (AL.EqualsIgnoreCase(webDataBaseProperties.nX("AuthScheme"), "OAuth") && !AL.fM(webDataBaseProperties.nX("token")))
+            if (AL.EqualsIgnoreCase(webDataBaseProperties.nX("AuthScheme"), "OAuth") && !AL.IsNullOrEmpty(webDataBaseProperties.nX("token")))
             {
                 this.m.xS("Bearer " + webDataBaseProperties.nX("token"));
             }
@@ -32,12 +32,12 @@ namespace ceo190K
             this.m.xf(this.GetConnectionId(this.O));
             this.m.lM(this.O.nU("server"));
             this.m.xi("text/xml; charset=utf-8");
-            if (!AL.fM(this.O.nU("logfile")))
+            if (!AL.IsNullOrEmpty(this.O.nU("logfile")))
             {
                 this.m.xT("TransferredRequest=On");
             }
             String recordtofile = this.O.nU("recordtofile");
-            if (!AL.fM(recordtofile))
+            if (!AL.IsNullOrEmpty(recordtofile))
             {
                 this.m.xT("RecordToFile=\"" + recordtofile + "\"");
             }
@@ -71,7 +71,7 @@ namespace ceo190K
                             String i2 = (String)selectedfolders[j];
                             if (k.Equals(i2))
                             {
-                                if (!AL.fM(this.O.nU("sharedmailboxemail")))
+                                if (!AL.IsNullOrEmpty(this.O.nU("sharedmailboxemail")))
                                 {
                                     b += "        <t:DistinguishedFolderId Id=\"calendar\">\n\t" + "   <t:Mailbox>\n\t     <t:EmailAddress>" + this.O.nU("sharedmailboxemail") + "</t:EmailAddress>\n\t   </t:Mailbox>\n" + "        </t:DistinguishedFolderId>\n";
                                 }
@@ -114,7 +114,7 @@ namespace ceo190K
         /// </summary>
         public String Y(String ImpUser, String ImpType)
         {
-            if (!AL.fM(ImpUser))
+            if (!AL.IsNullOrEmpty(ImpUser))
             {
                 return AL.Format("    <t:ExchangeImpersonation>\r\n      <t:ConnectingSID>\r\n        <t:{0}>{1}</t:{0}>\r\n      </t:ConnectingSID>\r\n    </t:ExchangeImpersonation>\r\n", ImpType, ImpUser);
             }
@@ -149,9 +149,9 @@ namespace ceo190K
                 for (int i = 0; i < properties.ni("fieldname"); i++)
                 {
                     String fieldname = properties.Un("fieldname", i).ToLower();
-                    if (!AL.fM(properties.Un("fielduri", i)) && (select.Equals("*") || select.IndexOf(fieldname) > -1))
+                    if (!AL.IsNullOrEmpty(properties.Un("fielduri", i)) && (select.Equals("*") || select.IndexOf(fieldname) > -1))
                     {
-                        if (AL.fM(properties.Un("fieldindex", i)))
+                        if (AL.IsNullOrEmpty(properties.Un("fieldindex", i)))
                         {
                             if (b.IndexOf(AL.Format(fielduri, properties.Un("fielduri", i))) < 0)
                             {
@@ -179,7 +179,7 @@ namespace ceo190K
             String temp = StringHelpers.Substring(response, indexvalue);
             Int32 openBracket = temp.IndexOf("[");
             Int32 closeBracket = temp.IndexOf("]");
-            if (openBracket > 0 && closeBracket > 0 && !AL.fM(columnname))
+            if (openBracket > 0 && closeBracket > 0 && !AL.IsNullOrEmpty(columnname))
             {
                 temp = StringHelpers.Substring(temp, 0, openBracket);
             }
@@ -251,7 +251,7 @@ namespace ceo190K
         /// </summary>
         public void p(OperationContext updateProperties, String type, String operation)
         {
-            if (AL.fM(operation))
+            if (AL.IsNullOrEmpty(operation))
             {
                 for (int i = 0; i < updateProperties.ni("fieldname"); i++)
                 {
@@ -302,7 +302,7 @@ namespace ceo190K
         /// </summary>
         public String Y()
         {
-            if (AL.fM(this.recurrenceType))
+            if (AL.IsNullOrEmpty(this.recurrenceType))
             {
                 throw new OperationException("ExchangeError", "Recurrence_Type field must be set.");
             }
@@ -313,7 +313,7 @@ namespace ceo190K
         /// </summary>
         public String Q()
         {
-            if (AL.fM(this.recurrenceDuration))
+            if (AL.IsNullOrEmpty(this.recurrenceDuration))
             {
                 throw new OperationException("ExchangeError", "Recurrence_Duration field must be set.");
             }

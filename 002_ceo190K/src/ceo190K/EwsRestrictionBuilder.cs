@@ -127,7 +127,7 @@ namespace ceo190K
 						{
 							throw new OperationException("BuildExchangeData", "The value can not be evaluated");
 						}
-						if (AL.fM(text))
+						if (AL.IsNullOrEmpty(text))
 						{
 							text = " ";
 						}
@@ -210,7 +210,7 @@ namespace ceo190K
 								break;
 							}
 						}
-						if (AL.fM(text))
+						if (AL.IsNullOrEmpty(text))
 						{
 							tP.Append("<t:FieldURI FieldURI=\"" + text2 + "\" />");
 						}
@@ -308,7 +308,7 @@ namespace ceo190K
 						{
 							throw new OperationException("BuildExchangeData", "The value can not be evaluated");
 						}
-						if (AL.fM(text3))
+						if (AL.IsNullOrEmpty(text3))
 						{
 							text3 = " ";
 						}
@@ -382,7 +382,7 @@ namespace ceo190K
 							}
 							else
 							{
-								if (!AL.fM(output.ToString()))
+								if (!AL.IsNullOrEmpty(output.ToString()))
 								{
 									output.Append(",");
 								}
@@ -413,7 +413,7 @@ namespace ceo190K
 							}
 							if (sqlColumn.GetColumnName().ToLower().Equals("parentfolderid"))
 							{
-								if (!AL.fM(output.ToString()))
+								if (!AL.IsNullOrEmpty(output.ToString()))
 								{
 									output.Append(",");
 								}
@@ -591,7 +591,7 @@ namespace ceo190K
 											break;
 										}
 									}
-									if (!AL.fM(text4) && !text3.Equals("") && !text3.Equals("aggregate"))
+									if (!AL.IsNullOrEmpty(text4) && !text3.Equals("") && !text3.Equals("aggregate"))
 									{
 										value = FormatValue(value, text3);
 										if (this.isLikeComparison)
@@ -644,7 +644,7 @@ namespace ceo190K
 													text7,
 													"\" >"
 												}));
-												if (AL.fM(text5))
+												if (AL.IsNullOrEmpty(text5))
 												{
 													output.Append("<t:FieldURI FieldURI=\"" + text4 + "\" />");
 												}
@@ -676,7 +676,7 @@ namespace ceo190K
 											else
 											{
 												output.Append("<t:" + text2 + ">");
-												if (AL.fM(text5))
+												if (AL.IsNullOrEmpty(text5))
 												{
 													output.Append("<t:FieldURI FieldURI=\"" + text4 + "\" />");
 												}
@@ -786,7 +786,7 @@ namespace ceo190K
 						text += "<t:Or>";
 					}
 					text += "<t:IsEqualTo>";
-					if (AL.fM(fieldIndex))
+					if (AL.IsNullOrEmpty(fieldIndex))
 					{
 						text = text + "<t:FieldURI FieldURI=\"" + fieldUri + "\" />";
 					}
@@ -819,7 +819,7 @@ namespace ceo190K
 			string result = "";
 			ColumnInfo columnInfo = QueryHelpers.A(column.GetColumnName(), this.cache);
 			result = columnInfo.GetExtraInfo("other:DataSourceDataType");
-			if (AL.fM(result))
+			if (AL.IsNullOrEmpty(result))
 			{
 				result = ExchangeProcedureBase.G(columnInfo);
 			}

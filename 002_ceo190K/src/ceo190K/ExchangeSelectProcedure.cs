@@ -87,7 +87,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     }else{
       //get operation
       //if this is a folder search and no filter was specified, we could do a getfolder, however this only handles one folder
-      if(!AL.fM(context.nU("operationname"))){
+      if(!AL.IsNullOrEmpty(context.nU("operationname"))){
         operation=context.nU("operationName");
       }else{
         
@@ -100,9 +100,9 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
         bool multiple_or=filter.Contains("<t:Or>");
         
         if(filter_item){//item search
-          operation=(!multiple_and && !multiple_or) || (rowIndex==0 && limit==1) || (!AL.fM(context.nU("ItemId")) && context.nU("ItemId").Contains(","))?getItemOperation:findItemOperation;
+          operation=(!multiple_and && !multiple_or) || (rowIndex==0 && limit==1) || (!AL.IsNullOrEmpty(context.nU("ItemId")) && context.nU("ItemId").Contains(","))?getItemOperation:findItemOperation;
         }else if(filter_folder){//folder search
-          operation=(!multiple_and && !multiple_or) || (rowIndex==0 && limit==1) || (!AL.fM(context.nU("FolderId")) && context.nU("FolderId").Contains(","))?getFolderOperation:findFolderOperation;
+          operation=(!multiple_and && !multiple_or) || (rowIndex==0 && limit==1) || (!AL.IsNullOrEmpty(context.nU("FolderId")) && context.nU("FolderId").Contains(","))?getFolderOperation:findFolderOperation;
         }
       }
     }
@@ -141,7 +141,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
       string val_folders=AL.DefaultIfEmpty(column.GetExtraInfo("other:fieldfolders"),"");
       
       // A column with no xPath defaults to "<table element>/<column name>".
-      val_xpath=AL.fM(val_xpath)?ExchangeProcedureBase.N(base.c)+"/"+val_column:val_xpath;
+      val_xpath=AL.IsNullOrEmpty(val_xpath)?ExchangeProcedureBase.N(base.c)+"/"+val_column:val_xpath;
       
       //build the partial response depending upon the xpath
 			if(!select.Equals("*")&&ExchangeProcedureBase.m(AL.OE(select.ToLower(),true,','),val_column.ToLower())<=-1){
@@ -154,7 +154,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
         || ((operation.Equals(findItemOperation) & val_operation.Equals(findItemOperation))
           ||
             (
-              ((operation.Equals(findFolderOperation)) && (AL.fM(val_folders) || (!AL.fM(folderid) && val_folders.IndexOf(folderid)>-1))) 
+              ((operation.Equals(findFolderOperation)) && (AL.IsNullOrEmpty(val_folders) || (!AL.IsNullOrEmpty(folderid) && val_folders.IndexOf(folderid)>-1))) 
             )
           )
         ){
@@ -208,16 +208,16 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 			}
     }
     
-    if(!AL.fM(filter)){
+    if(!AL.IsNullOrEmpty(filter)){
       r.yh("filter",filter);
     }
-    if(!AL.fM(sortorder)){
+    if(!AL.IsNullOrEmpty(sortorder)){
       r.yh("sortorder",sortorder);
     }
     if(limit>0){
       r.yh("limit",limit+"");
     }
-    if(!AL.fM(select)){
+    if(!AL.IsNullOrEmpty(select)){
       r.yh("select",select);
     }
     r.yh("url",context.nU("server"));
@@ -227,18 +227,18 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     //if a item id is already specified (i.e. select * FROM Appointments WHERE ItemID = 'xxx' execute only that operation and return the result
     //this occurs before applying the next page variable, because this only applies to item searches
     //another gotcha here is that we cannot specify page size and calendar view when doing a request, so we have to apply limits manually
-    if(!AL.fM(context.nU("ItemId")) && includeContent){ //do not apply for findfolders
+    if(!AL.IsNullOrEmpty(context.nU("ItemId")) && includeContent){ //do not apply for findfolders
       includeContent=false;
     }
     if(operation.Equals(getItemOperation) && !includeContent){
-      itemid=AL.fM(context.nU("ItemId"))?this.x(base.c,filter):context.nU("ItemId");
-      if(AL.fM(itemid)){//the find gave no item: a GetItem takes at least one id, so there is nothing to read
+      itemid=AL.IsNullOrEmpty(context.nU("ItemId"))?this.x(base.c,filter):context.nU("ItemId");
+      if(AL.IsNullOrEmpty(itemid)){//the find gave no item: a GetItem takes at least one id, so there is nothing to read
         return;
       }
 		}
 		
     //give preference to the next page, which gets assigned to itemid@id and operattion for the next execute
-    if(!AL.fM(context.nU("rows@next"))){
+    if(!AL.IsNullOrEmpty(context.nU("rows@next"))){
       // rows@next has the form "total|rowIndex|includesLast[|page]". It is produced by u() or L()
       // on the previous pass and drives the resume here.
       string[] next=AL.OE(context.nU("rows@next"),false,'|');
@@ -273,7 +273,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
           pageSize=maxPageSize;
       }
       r.yh("pagesize",pageSize+"");
-    }else if(!AL.fM(y.GetConnectionProperty("pagesize"))){
+    }else if(!AL.IsNullOrEmpty(y.GetConnectionProperty("pagesize"))){
       pageSize=AL.Mr(y.GetConnectionProperty("pagesize"));
       // With limit 100, pagesize 40 and rowIndex 80, pageSize becomes 20, so the request stops
       // exactly at the limit.
@@ -287,7 +287,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 		
     // Nothing is requested when the previous pass finished, the limit is reached, or the computed
     // page size is zero.
-    if(NextPageAlreadySpecified || (limit>0 && rowIndex>=limit) || (pageSize==0 && (includeContent || !AL.fM(y.GetConnectionProperty("pagesize"))))){
+    if(NextPageAlreadySpecified || (limit>0 && rowIndex>=limit) || (pageSize==0 && (includeContent || !AL.IsNullOrEmpty(y.GetConnectionProperty("pagesize"))))){
       return;
     }
     
@@ -297,7 +297,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
       // In content mode a find-item first collects the ids. An empty result ends the query without
       // a second request.
       itemid=this.FindItemIds();
-		  if(AL.fM(itemid)){
+		  if(AL.IsNullOrEmpty(itemid)){
 				return;
 		  }//otherwise use the provided itemid
 		}
@@ -371,7 +371,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 		//now make the call to scan the returned elements - there is always a structure existing before now 
 		string result=value;
 		string typeValue=response.Q(prefix+":"+recurringTypeElements[index]);//find the counterpart xml element 
-	 	if(!AL.fM(typeValue) && StringHelpers.EqualsIgnoreCase(typeValue,recurringMasterValues[index])){
+	 	if(!AL.IsNullOrEmpty(typeValue) && StringHelpers.EqualsIgnoreCase(typeValue,recurringMasterValues[index])){
 		 	result=recurringValues[index];
 		}
 		return result;
@@ -388,7 +388,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     for(int index=0;index<e.Size() && !done;index++){
       ItemView response=(ItemView)e.Get(index);
       // A response that carries TotalItemsInView is paging metadata, not a row.
-      if(!AL.fM(response.Q("TotalItemsInView"))){
+      if(!AL.IsNullOrEmpty(response.Q("TotalItemsInView"))){
       
         pagingOffset=response.Q("IndexedPagingOffset");
         totalInView=response.Q("TotalItemsInView");
@@ -450,7 +450,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 	    string includesLast="";
 		for(int index=0;index<e.Size() && !done;index++){
 	      ItemView response=((ItemView)e.Get(index));
-	      if(!AL.fM(response.Q("TotalItemsInView"))){
+	      if(!AL.IsNullOrEmpty(response.Q("TotalItemsInView"))){
 	      
 	        pagingOffset=response.Q("IndexedPagingOffset");
 	        totalInView=response.Q("TotalItemsInView");
@@ -600,7 +600,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
          }
       }
       foreach(OperationItem result in results){
-        if(AL.fM(result.nX(idColumn)) || (limited && remaining--<=0)){
+        if(AL.IsNullOrEmpty(result.nX(idColumn)) || (limited && remaining--<=0)){
           continue;
         }
         ids.Append(result.nX(idColumn)).Append(",");
@@ -677,7 +677,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 		
 		if(result.nJ("*:*_recurrence_interval").Length>0){
 			string name=result.nJ("*:*_interval")[0];
-			if(!AL.fM(name)){
+			if(!AL.IsNullOrEmpty(name)){
 				result.yh("ews:Recurrence_Interval",result.nX(name));
 				// The type name is the element name with the 4-character prefix and the
 				// 20-character "_recurrence_interval" suffix removed.
@@ -687,7 +687,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 		
 		if(result.nJ("*:*_recurrence_startdate").Length>0){
 			string name=result.nJ("*:*_recurrence_startdate")[0];
-			if(!AL.fM(name)){
+			if(!AL.IsNullOrEmpty(name)){
 				result.yh("ews:Recurrence_StartDate",result.nX(name));
 				// This uses the same trimming as the interval above, with the 21-character
 				// "_recurrence_startdate" suffix.
@@ -697,7 +697,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 
 		//last parentfoldername
 		string parentFolderName=response.Q("parentfoldername");
-		if(!AL.fM(parentFolderName)){
+		if(!AL.IsNullOrEmpty(parentFolderName)){
 			response.yc("ews:ParentFolderName",parentFolderName);
 		}
 		

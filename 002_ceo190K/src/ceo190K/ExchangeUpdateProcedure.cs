@@ -20,7 +20,7 @@ internal class ExchangeUpdateProcedure:ExchangeProcedureBase, IOperation,IItemSi
     r.yh("itemid",context.nU("ItemId"));
     
     string changeKey=U.j();//chanageKey
-    if(AL.fM(changeKey)){
+    if(AL.IsNullOrEmpty(changeKey)){
       // If no change key is supplied, one is looked up by ItemId, because the update request needs
       // it.
       changeKey=this.j(base.c,context.nU("ItemId"));
@@ -28,7 +28,7 @@ internal class ExchangeUpdateProcedure:ExchangeProcedureBase, IOperation,IItemSi
     r.yh("itemchangekey",changeKey);
     
     string updates=U.m();
-    if(AL.fM(updates)){
+    if(AL.IsNullOrEmpty(updates)){
       throw new OperationException("ExchangeError","You must specify column(s) to update");
     }
     
@@ -42,12 +42,12 @@ internal class ExchangeUpdateProcedure:ExchangeProcedureBase, IOperation,IItemSi
       // server-managed fields.
       if(index>-1&&m(P,columnName)==-1){//search for the column ONLY ONCE - as schema code is universal except for updates, where we need to ignore clobbering out readonly fields
 	      string xpath=column.GetExtraInfo("other:XPath");
-	      if(!AL.fM(xpath)&&xpath.IndexOf('#')>-1){
+	      if(!AL.IsNullOrEmpty(xpath)&&xpath.IndexOf('#')>-1){
 	 	      // The '#' markers are removed from the xpath, since an update writes one value and
 	 	      // not an indexed series.
 	 	      xpath=xpath.Replace("#","");
 	      }
-	      xpath=AL.fM(xpath)?ExchangeProcedureBase.N(base.c)+"/"+names[index]:xpath;
+	      xpath=AL.IsNullOrEmpty(xpath)?ExchangeProcedureBase.N(base.c)+"/"+names[index]:xpath;
 		    r.yh("fieldotherxpath#",xpath);
 		    r.yh("fieldotherindex#",AL.DefaultIfEmpty(column.GetExtraInfo("other:FieldIndex"),""));
 		    r.yh("fieldotheruri#",column.GetExtraInfo("other:FieldURI"));
@@ -73,10 +73,10 @@ internal class ExchangeUpdateProcedure:ExchangeProcedureBase, IOperation,IItemSi
   }
 
   public void Ut(OperationItem result){
-    if (!AL.fM(result.nX("ResponseCode"))) context.Ul(("ResponseCode"), result.nX("ResponseCode"));
-    if (!AL.fM(result.nX("MessageText"))) context.Ul(("MessageText"), result.nX("MessageText"));
-    if (!AL.fM(result.nX("ItemId"))) context.Ul(("ItemId"), result.nX("ItemId"));
-    if (!AL.fM(result.nX("ChangeKey"))) context.Ul(("ChangeKey"), result.nX("ChangeKey"));
+    if (!AL.IsNullOrEmpty(result.nX("ResponseCode"))) context.Ul(("ResponseCode"), result.nX("ResponseCode"));
+    if (!AL.IsNullOrEmpty(result.nX("MessageText"))) context.Ul(("MessageText"), result.nX("MessageText"));
+    if (!AL.IsNullOrEmpty(result.nX("ItemId"))) context.Ul(("ItemId"), result.nX("ItemId"));
+    if (!AL.IsNullOrEmpty(result.nX("ChangeKey"))) context.Ul(("ChangeKey"), result.nX("ChangeKey"));
       // A successful call always reports one affected row, whatever the response codes say.
       context.Ul(("@affectedrows"), ("1"));
     context.qP();

@@ -17,9 +17,9 @@ namespace ceo190K {
             string parentFolderName = O.nU("parentfoldername");
             string parentFolderId = O.nU("parentfolderid");
             string parentFolderIds = "";
-            if (!AL.fM(parentFolderId)) {
+            if (!AL.IsNullOrEmpty(parentFolderId)) {
                 parentFolderIds = this.C(parentFolderId, false, O.nU("platform"));
-            } else if (!AL.fM(parentFolderName)) {
+            } else if (!AL.IsNullOrEmpty(parentFolderName)) {
                 // The folder name is lowercased here, so the distinguished folder name is passed
                 // in lower case.
                 parentFolderIds = this.C(parentFolderName.ToLower(), true, O.nU("platform"));
@@ -38,10 +38,10 @@ namespace ceo190K {
             string additionalProperties = Q(O);
             // The additional properties are wrapped only when some exist, so an empty FolderShape
             // keeps just its BaseShape.
-            if (!AL.fM(additionalProperties)) {
+            if (!AL.IsNullOrEmpty(additionalProperties)) {
                 additionalProperties = AL.Format("        <t:AdditionalProperties>\r\n{0}        </t:AdditionalProperties>\r\n", new string[] { additionalProperties });
             }
-            if (!AL.fM(filter)) {
+            if (!AL.IsNullOrEmpty(filter)) {
                 // The filter text is inserted unescaped as the body of Restriction, so it must
                 // already be valid EWS restriction XML.
                 restriction = AL.Format("      <m:Restriction>{0}</m:Restriction>\r\n", new string[] { filter });
@@ -113,7 +113,7 @@ namespace ceo190K {
                 } catch (System.Exception ex) {
                     // Replacing mappings here may add to ones left over from a folder pass; only
                     // the fault rows taken with Y are used.
-                    if (!AL.fM(response) && response.IndexOf("<s:Fault>") > -1) {
+                    if (!AL.IsNullOrEmpty(response) && response.IndexOf("<s:Fault>") > -1) {
                         mappings.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
                         mappings.Put("/Envelope/Body/Fault/faultstring", "MessageText");
                         parser.o("");

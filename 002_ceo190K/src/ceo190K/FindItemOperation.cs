@@ -51,13 +51,13 @@ namespace ceo190K  {
 			pagingView = "";
 			
 			// ParentFolderId is more specific than FolderName, so we should prefer ParentFolderId if specified
-			if (!AL.fM(parentFolderId)) {
+			if (!AL.IsNullOrEmpty(parentFolderId)) {
 				// The false flag marks the value as a folder ID; the two later calls pass true
 				// because they give a name.
 				folderIds = this.C(parentFolderId, false, O.nU("platform"));
 			}
 			// If ParentFolderId was not specified, we will try to use FolderName
-			else if (!AL.fM(folderName)) {
+			else if (!AL.IsNullOrEmpty(folderName)) {
 				folderIds = this.C(folderName, true, O.nU("platform"));
 			}
 			// If ParentFolderId is not specified and FolderName is not specified we will search all
@@ -74,12 +74,12 @@ namespace ceo190K  {
 			// from the beginning.
 			nextPage = AL.ParseInt(O.nU("nextpage"), 0);
 			additionalProperties = Q(O);
-			if (!AL.fM(additionalProperties)) {
+			if (!AL.IsNullOrEmpty(additionalProperties)) {
 				// The block stays empty when no extra fields are requested, so the {3} slot of the
 				// envelope adds nothing to ItemShape.
 				additionalProperties = AL.Format("        <t:AdditionalProperties>\r\n{0}        </t:AdditionalProperties>\r\n", new String[] {additionalProperties});
 			}
-			if (!AL.fM(filter)) {
+			if (!AL.IsNullOrEmpty(filter)) {
 				restriction = AL.Format("      <m:Restriction>{0}</m:Restriction>\r\n", new String[] {filter});
 			}
 			// A calendar view is used only for the folder named "calendar" with UseCalendarView
@@ -148,7 +148,7 @@ namespace ceo190K  {
 			catch (System.Exception ex) {
 				// SOAP faults come with a non-NoError body, so they are checked first to replace
 				// the generic exception with the server's fault code and text.
-				if (!AL.fM(response) && (response.IndexOf("<s:Fault>") > -1)) {
+				if (!AL.IsNullOrEmpty(response) && (response.IndexOf("<s:Fault>") > -1)) {
 					mappings.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
 					mappings.Put("/Envelope/Body/Fault/faultstring", "MessageText");
 					parser.o("");
@@ -188,12 +188,12 @@ namespace ceo190K  {
 				ServiceDateTime startDate;
 				// With no start date the range runs from one unit before the end date up to the
 				// end date; with no end date it runs one unit past the start.
-				if (AL.fM(startValue)) {
+				if (AL.IsNullOrEmpty(startValue)) {
 					endDate = ServiceDateTime.j(endValue);
 					startDate = ServiceDateTime.j(endValue);
 					startDate.N(-1);
 				}
-				else if (AL.fM(endValue)) {
+				else if (AL.IsNullOrEmpty(endValue)) {
 					startDate = ServiceDateTime.j(startValue);
 					endDate = ServiceDateTime.j(startValue);
 					endDate.N(1);

@@ -49,7 +49,7 @@ namespace ceo190K  {
 			attachmentIdsXml = "<AttachmentIds>\r\n" + idXml + "</AttachmentIds>\r\n";
 			// The AttachmentShape element is sent only when MIME content or a body type is asked
 			// for; otherwise the server's default shape is used.
-			if (includeMimeContent || !AL.fM(bodyType)) {
+			if (includeMimeContent || !AL.IsNullOrEmpty(bodyType)) {
 				attachmentShape = AL.Format("<AttachmentShape>\r\n  <IncludeMimeContent>{0}</IncludeMimeContent>\r\n  <BodyType>{1}</BodyType>\r\n</AttachmentShape>\r\n", new String[] {"" + includeMimeContent, this.GetBodyType(bodyType)});
 			}
 			
@@ -100,7 +100,7 @@ namespace ceo190K  {
 
 				
 				// Save attachments to file if requested
-				if (!AL.fM(attachmentFolder)) {
+				if (!AL.IsNullOrEmpty(attachmentFolder)) {
 					string folder = attachmentFolder;
 					// A backslash is added so the folder and file name join correctly.
 					if (!folder.EndsWith("\\")) {
@@ -133,7 +133,7 @@ namespace ceo190K  {
 				}
 			}
 			catch (System.Exception ex) {
-				if (!AL.fM(response) && (response.IndexOf("<s:Fault>") > -1)) {
+				if (!AL.IsNullOrEmpty(response) && (response.IndexOf("<s:Fault>") > -1)) {
 					mappings.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
 					mappings.Put("/Envelope/Body/Fault/faultstring", "MessageText");
 					parser.o("");
@@ -176,7 +176,7 @@ namespace ceo190K  {
 			String bodyType = "";
 			
 			// Valid values are 'Best', 'HTML' or 'Text'. An empty value maps to 'Best'.
-			if (AL.fM(value)) {
+			if (AL.IsNullOrEmpty(value)) {
 				bodyType = "Best";
 			}
 			else if (StringHelpers.EqualsIgnoreCase(value, "best")) {

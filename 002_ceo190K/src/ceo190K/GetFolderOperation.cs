@@ -35,7 +35,7 @@ namespace ceo190K  {
 			// Check for any options sent in the query
 			traversal = K();
 
-			if (!AL.fM(additionalProperties)) {
+			if (!AL.IsNullOrEmpty(additionalProperties)) {
 				additionalProperties = AL.Format("        <t:AdditionalProperties>\r\n{0}        </t:AdditionalProperties>\r\n", new String[] {additionalProperties});
 			}
 			
@@ -99,7 +99,7 @@ namespace ceo190K  {
 				}
 			}
 			catch (System.Exception ex) {
-				if (!AL.fM(response) && (response.IndexOf("<s:Fault>") > -1)) {
+				if (!AL.IsNullOrEmpty(response) && (response.IndexOf("<s:Fault>") > -1)) {
 					mappings.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
 					mappings.Put("/Envelope/Body/Fault/faultstring", "MessageText");
 					parser.o("");

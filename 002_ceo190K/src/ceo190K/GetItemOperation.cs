@@ -40,7 +40,7 @@ namespace ceo190K
          string myitemshape = "IdOnly";
          // An empty includemimecontent input falls back to "true", so MIME content is requested
          // unless the caller asks otherwise.
-         includeMimeContent = (!AL.fM(O.nU("includemimecontent")))
+         includeMimeContent = (!AL.IsNullOrEmpty(O.nU("includemimecontent")))
                      ? O.nU("includemimecontent")
                      : "true";
          bodyType = AL.DefaultIfEmpty(O.nU("bodytype"), "Best");
@@ -67,7 +67,7 @@ namespace ceo190K
 
             AdditionalProperties = Q(O);
 
-            if (!AL.fM(AdditionalProperties))
+            if (!AL.IsNullOrEmpty(AdditionalProperties))
             {
                AdditionalProperties = AL.Format(@"        <t:AdditionalProperties>
 {0}        </t:AdditionalProperties>
@@ -295,7 +295,7 @@ namespace ceo190K
             writer.I(true);
 
 
-            if ( !AL.fM(O.nU("subrepeatelement")))
+            if ( !AL.IsNullOrEmpty(O.nU("subrepeatelement")))
             {
                writer.f("/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage" + O.nU("subrepeatelement"));
             }
@@ -313,7 +313,7 @@ namespace ceo190K
          {
             // A SOAP fault body replaces the caught exception with an ExchangeError built from
             // faultcode and faultstring. Any exception is then wrapped in WrappedOperationException.
-            if ( !AL.fM(fullResponse) && fullResponse.IndexOf("<s:Fault>") > -1)
+            if ( !AL.IsNullOrEmpty(fullResponse) && fullResponse.IndexOf("<s:Fault>") > -1)
             {
                fieldXPathsByXPath.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
                fieldXPathsByXPath.Put("/Envelope/Body/Fault/faultstring", "MessageText");
@@ -338,7 +338,7 @@ namespace ceo190K
       private string getIds(string Id)
       {
          string Result = "";
-         if (!AL.fM(Id))
+         if (!AL.IsNullOrEmpty(Id))
          {
             string[] ItemIds = AL.OE(Id.Replace("(","").Replace(")", "").Replace("'", ""), true, ',');
 

@@ -84,12 +84,12 @@ namespace ceo190K
                     OperationItem errorNode = errorNodes.Get(0);
 
                     // check for Envelope/Body/Fault errors...
-                    if (!AL.fM(errorNode.nX("FaultCode")))
+                    if (!AL.IsNullOrEmpty(errorNode.nX("FaultCode")))
                     {
                         errorString = errorString.Replace("<code>", errorNode.nX("FaultCode"));
                         faultString = errorNode.nX("FaultString");
                     }
-                    else if (!AL.fM(errorNode.nX("ResponseCode")))
+                    else if (!AL.IsNullOrEmpty(errorNode.nX("ResponseCode")))
                     {
                         // or Envelope/Body/GetUserOofSettingsResponse/ResponseMessage errors...
                         errorString = errorString.Replace("<code>", errorNode.nX("ResponseCode"));
@@ -116,7 +116,7 @@ namespace ceo190K
             {
                 // A SOAP fault found in the response becomes the reported error in place of the
                 // caught exception, with faultcode as the code and faultstring as the text.
-                if (!AL.fM(responseString) && responseString.IndexOf("<s:Fault>") > -1)
+                if (!AL.IsNullOrEmpty(responseString) && responseString.IndexOf("<s:Fault>") > -1)
                 {
                     fieldXPathsByXPath.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
                     fieldXPathsByXPath.Put("/Envelope/Body/Fault/faultstring", "MessageText");

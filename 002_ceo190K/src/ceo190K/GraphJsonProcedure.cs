@@ -49,7 +49,7 @@ internal class GraphJsonProcedure:ODataRequestBuilder,IOperation{
 
     HttpExchange client=new HttpExchange(request);
 
-    if(!AL.fM(M)){
+    if(!AL.IsNullOrEmpty(M)){
 	    client.r(M);
     }
 
@@ -72,19 +72,19 @@ internal class GraphJsonProcedure:ODataRequestBuilder,IOperation{
   private void ResolveRoute(ExchangeDataConnection connection){
     // If GraphSignIn.r holds for this connection, UserId is required, and the query fails when it is
     // empty.
-    if(GraphSignIn.r(connection) && AL.fM(connection.GetConnectionProperty("UserId"))){
+    if(GraphSignIn.r(connection) && AL.IsNullOrEmpty(connection.GetConnectionProperty("UserId"))){
       throw GraphResources.K("500","Required Input or Connection Property: [{0}] is missing, or not supported by this query.",new object[]{"UserId"});
     }
 
 		// UserId and GroupId cannot both be set, because the route prefix can name only one
 		// mailbox owner.
-		if (!AL.fM(connection.GetConnectionProperty("UserId")) && !AL.fM(connection.GetConnectionProperty("GroupId"))) {
+		if (!AL.IsNullOrEmpty(connection.GetConnectionProperty("UserId")) && !AL.IsNullOrEmpty(connection.GetConnectionProperty("GroupId"))) {
 			throw GraphResources.K("500", "Only one of the properties UserId or GroupId should be specified in the connection string.", new object[] {});
 		}
     
-		if(!AL.fM(connection.GetConnectionProperty("UserId"))){
+		if(!AL.IsNullOrEmpty(connection.GetConnectionProperty("UserId"))){
 			O="users/"+connection.GetConnectionProperty("UserId")+"/";
-		}else if(!AL.fM(connection.GetConnectionProperty("GroupId"))){
+		}else if(!AL.IsNullOrEmpty(connection.GetConnectionProperty("GroupId"))){
 			O="groups/"+connection.GetConnectionProperty("GroupId")+"/";
 		}else{
 			O="me/";

@@ -22,11 +22,11 @@ namespace ceo190K {
       output.Ul("other:TableHref", href);
       output.Ul("other:TableKind", kind);
 
-      if (AL.fM(supportsOffset) == false) {
+      if (AL.IsNullOrEmpty(supportsOffset) == false) {
         output.Ul("other:SupportsOffset", supportsOffset);
       }
 
-      if (AL.fM(expansionUrl) == false) {
+      if (AL.IsNullOrEmpty(expansionUrl) == false) {
         output.Ul("other:ExpansionUrl", expansionUrl);
       }
 
@@ -182,14 +182,14 @@ namespace ceo190K {
     protected internal string m() {
       string result = "";
 
-      if (((C.H("userId") || C.H("groupId")) && AL.fM(userId) == false && !"me".Equals(userId))
-        || AL.fM(groupId) == false) {
+      if (((C.H("userId") || C.H("groupId")) && AL.IsNullOrEmpty(userId) == false && !"me".Equals(userId))
+        || AL.IsNullOrEmpty(groupId) == false) {
 
         useHref = true;
         hrefType = "entityhref";
-        if (AL.fM(groupId) == false) {
+        if (AL.IsNullOrEmpty(groupId) == false) {
           result += "groups/" + groupId + "/";
-        } else if (AL.fM(userId) == false) {
+        } else if (AL.IsNullOrEmpty(userId) == false) {
           result += "users/" + userId + "/";
         }
       } else if (!noCurrentUser && !AL.EqualsIgnoreCase(dju, "users") && !AL.EqualsIgnoreCase(dju, "groups")) {
@@ -216,7 +216,7 @@ namespace ceo190K {
       string result = "";
 
       string entityId = V(dju);
-      if (djw != null && AL.fM(QueryHelpers.Tv(djv.GetSelect().GetCriteria(),
+      if (djw != null && AL.IsNullOrEmpty(QueryHelpers.Tv(djv.GetSelect().GetCriteria(),
           djw.GetColumnName())) == false) {
         referencedColumns.Add(djw.GetColumnName());
         if (AL.j(i.GetExtraInfo("other:ExpansionUrl"), djw.GetColumnName(), true)) {
@@ -228,14 +228,14 @@ namespace ceo190K {
           useHref = true;
         }
       } else if (djw != null &&
-        AL.fM(QueryHelpers.Tv(djv.GetSelect().GetCriteria(),djw.GetColumnName())) == true &&
+        AL.IsNullOrEmpty(QueryHelpers.Tv(djv.GetSelect().GetCriteria(),djw.GetColumnName())) == true &&
         AL.ParseBool(i.GetExtraInfo("other:requiredReferenceId"), false)) {
         throw GraphResources.K("500", "Column {0} is required", djw.GetColumnName());
       } else {
         result = dju.ToLower();
       }
 
-      if (AL.fM(entityId) == false) {
+      if (AL.IsNullOrEmpty(entityId) == false) {
         string sr;
         hrefType = "id";
         if (AL.EqualsIgnoreCase(dju, "EventInstances")) {
@@ -266,7 +266,7 @@ namespace ceo190K {
         EvdeFen.Sql.SqlCollection<EvdeFen.Sql.SqlColumn> cols = djv.GetStatement().GetColumns(djw.GetColumnName(), djw.GetColumnAlias());
         if (cols.Size() == 1) {
           string v = cols.Get(0).IsValueNull() ? "" : cols.Get(0).GetValueExpr().Evaluate().GetValueAsString("");
-          if (AL.fM(v) == false) {
+          if (AL.IsNullOrEmpty(v) == false) {
             result = AL.Oy(i.GetExtraInfo("other:ExpansionUrl"), "{" + djw.GetColumnName() + "}", v);
             result = AL.Oy(result, "/" + dju.ToLower(), "");
           }
@@ -276,8 +276,8 @@ namespace ceo190K {
       return result;
     }
     private string BuildUpdatePath() {
-      if (AL.fM(recordId)) {
-        if (AL.fM(QueryHelpers.Tv(djv.GetStatement().GetCriteria(), "Id")) == false) {
+      if (AL.IsNullOrEmpty(recordId)) {
+        if (AL.IsNullOrEmpty(QueryHelpers.Tv(djv.GetStatement().GetCriteria(), "Id")) == false) {
           recordId = QueryHelpers.Tv(djv.GetStatement().GetCriteria(), "Id");
         } else {
           throw GraphResources.K("500", "Column {0} is required", "Id");
@@ -288,7 +288,7 @@ namespace ceo190K {
     }
 
     protected internal override void eq(EvdeFen.Sql.ColumnInfo column, string name, TextBuilder builder, SimpleList<string> values) {
-      if (!(AL.fM(column.GetExtraInfo("References")) && AL.fM(column.GetReference()))) {
+      if (!(AL.IsNullOrEmpty(column.GetExtraInfo("References")) && AL.IsNullOrEmpty(column.GetReference()))) {
         return;
       }
       base.eq(column, name, builder, values);
@@ -300,7 +300,7 @@ namespace ceo190K {
       ExchangeDataConnection connection = (ExchangeDataConnection)input.nn("connection");
       noCurrentUser = GraphSignIn.r(connection);
 
-      if (noCurrentUser && C.H("userId") && AL.fM(input.nU("userid")) && AL.fM(connection.GetConnectionProperty("UserId"))) {
+      if (noCurrentUser && C.H("userId") && AL.IsNullOrEmpty(input.nU("userid")) && AL.IsNullOrEmpty(connection.GetConnectionProperty("UserId"))) {
         throw GraphResources.K("500", "Required Input or Connection Property: [{0}] is missing, or not supported by this query.", "UserId");
       }
 
@@ -312,7 +312,7 @@ namespace ceo190K {
         groupId = input.nU("groupId");
       }
 
-      if (AL.fM(userId) && AL.fM(groupId)) {
+      if (AL.IsNullOrEmpty(userId) && AL.IsNullOrEmpty(groupId)) {
         userId = connection.GetConnectionProperty("UserId");
         groupId = connection.GetConnectionProperty("GroupId");
       }
@@ -405,9 +405,9 @@ namespace ceo190K {
           DependencyFilterDataAccess.TableDependency qm = theTable.Get(0);
 
           TextBuilder sb = new TextBuilder();
-          if (AL.fM(qm.x)) {
+          if (AL.IsNullOrEmpty(qm.x)) {
             sb.Append("Select * From Dummy {4}");
-          } else if (qm.A != null && AL.fM(i.GetConnectionProperty(qm.A)) == false) {
+          } else if (qm.A != null && AL.IsNullOrEmpty(i.GetConnectionProperty(qm.A)) == false) {
             sb.Append("Select * From Dummy WHERE {0}.{1} IN ('").Append(i.GetConnectionProperty(qm.A).Replace("'", "''").Replace("{", "{{").Replace("}", "}}")).Append("')");
           } else if (qm.i != null && qm.i.Length > 0) {
             sb.Append("Select * From Dummy WHERE {0}.{1} IN (");
@@ -565,8 +565,8 @@ namespace ceo190K {
       for (int index = 0; index < theArray.Length; index++) {
         string property = theArray[index];
         if (dke.ContainsKey(property.ToLower())
-            || AL.fM(connection.GetConnectionProperty(property)) == false) {
-          string value = AL.fM(connection.GetConnectionProperty(property))
+            || AL.IsNullOrEmpty(connection.GetConnectionProperty(property)) == false) {
+          string value = AL.IsNullOrEmpty(connection.GetConnectionProperty(property))
             ? QueryHelpers.Tv(statement.GetCriteria(), property) : connection.GetConnectionProperty(property);
 
           reference.S = "WHERE " + property + "='" + AL.DefaultIfEmpty(value, "").Replace("'", "''") + "'";
@@ -592,7 +592,7 @@ namespace ceo190K {
 
       if (language.Equals(MessageLanguage.asi)) {
         string theReplace = translations.Get(message);
-        if (AL.fM(theReplace) == false) {
+        if (AL.IsNullOrEmpty(theReplace) == false) {
           result = theReplace;
         }
       }
@@ -792,7 +792,7 @@ namespace ceo190K {
       bool sendResponse = AL.ParseBool(w.nX("SendResponse"), true);
       string comment = w.nX("Comment");
 
-      if (AL.fM(eventId)) {
+      if (AL.IsNullOrEmpty(eventId)) {
         throw GraphResources.K("500", "Column {0} is required", "EventId");
       }
 
@@ -804,7 +804,7 @@ namespace ceo190K {
         throw GraphResources.K("500", "This response type is not valid: '{0}'. Allowed responses are: Accept, Decline.", responseType);
       }
       string json = "{\"sendResponse\":" + (sendResponse ? "true" : "false");
-      json += AL.fM(comment) ? "}" : ", \n \"comment\": \"" + EscapeJson(comment) + "\" }";
+      json += AL.IsNullOrEmpty(comment) ? "}" : ", \n \"comment\": \"" + EscapeJson(comment) + "\" }";
       
       g = url + O + "events/" + Uri.EscapeDataString(eventId) + "/" + responseType;
       M = json;

@@ -19,11 +19,11 @@ namespace ceo190K
             /// Build JSON to send email
             String idv = w.nX("Id");
             String AttachmentsJSONv = AL.DefaultIfEmpty(w.nX("Attachments"), "");
-            Boolean fe = AL.fM(w.nX("FileName"));
+            Boolean fe = AL.IsNullOrEmpty(w.nX("FileName"));
             if (!fe)
             {
                 String FileAttachment = w.nX("FileName") + ",";
-                fe = AL.fM(w.nX("LocalFile"));
+                fe = AL.IsNullOrEmpty(w.nX("LocalFile"));
                 if (!fe)
                 {
                     FileAttachment += "@" + w.nX("LocalFile");
@@ -40,12 +40,12 @@ namespace ceo190K
 
             JsonPathWriter FormatJSON = new JsonPathWriter();
             FormatJSON.B(false);
-            fe = !AL.fM(idv);
+            fe = !AL.IsNullOrEmpty(idv);
             if (!fe)
             {
             for (int i = 0; i < fin.Length; i++)
             {
-                fe = AL.fM(w.nX(fin[i]));
+                fe = AL.IsNullOrEmpty(w.nX(fin[i]));
                 if (!fe)
                 {
                     String val = w.nX(fin[i]);
@@ -69,14 +69,14 @@ namespace ceo190K
                 }
             }
 
-            fe = AL.fM(AttachmentsJSONv);
+            fe = AL.IsNullOrEmpty(AttachmentsJSONv);
             if (!fe)
             {
                 String[] arrV = AL.mA(AttachmentsJSONv, ";");
                 String attJSON = "[";
                 foreach (String s in arrV)
                 {
-                    fe = AL.fM(s);
+                    fe = AL.IsNullOrEmpty(s);
                     if (!fe)
                     {
                         String[] arrA = AL.mA(s, ",");

@@ -18,7 +18,7 @@ namespace ceo190K
             String x = w.nX("url");
             /// Build the request for the SnoozeEventReminder method
             String EventId = w.nX("EventId");
-            if (AL.fM(EventId))
+            if (AL.IsNullOrEmpty(EventId))
             {
                 Object[] args;
                 
@@ -28,7 +28,7 @@ namespace ceo190K
 
             String localTime = w.nX("dateTime");
             String timeZone = w.nX("timeZone");
-            if (AL.fM(localTime) || AL.fM(timeZone))
+            if (AL.IsNullOrEmpty(localTime) || AL.IsNullOrEmpty(timeZone))
             {
                 Object[] args;
                 

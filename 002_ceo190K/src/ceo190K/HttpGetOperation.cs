@@ -26,14 +26,14 @@ namespace ceo190K {
 			this.u = context;
 			HttpRequestSettings request = HttpOperationHelpers.r(context);
 			string version = context.nU("version");
-			check = AL.fM(version) || !version.Equals("1.0") && !version.Equals("2.0");
+			check = AL.IsNullOrEmpty(version) || !version.Equals("1.0") && !version.Equals("2.0");
 			if (!check) {
 				OAuthRequestSettings oauth = OAuthRequestSettings.js(context);
 				request.A("Authorization", OAuthSigner.V(oauth, "GET", request.sz()));
 			}
 
 			string localFile = context.nU("localfile");
-			check = AL.fM(localFile);
+			check = AL.IsNullOrEmpty(localFile);
 			if (!check) {
 				request.xd(context.nF(localFile));
 			}

@@ -28,7 +28,7 @@ namespace ceo190K {
 			HttpRequestSettings request = HttpOperationHelpers.r(context);
 			HttpExchange client = new HttpExchange(request);
 			string postData = context.nU("postdata");
-			check = !AL.fM(postData);
+			check = !AL.IsNullOrEmpty(postData);
 			if (!check) {
 				postData = context.nU("putdata");
 			}
@@ -36,7 +36,7 @@ namespace ceo190K {
 			string contentType = context.nU("contenttype");
 			string version = context.nU("version");
 			TextBuilder body = new TextBuilder();
-			check = !AL.fM(postData);
+			check = !AL.IsNullOrEmpty(postData);
 			if (!check) {
 				check = context.ni("paramname") <= 0;
 				if (!check) {
@@ -84,7 +84,7 @@ namespace ceo190K {
 
 							body.Append(name);
 							body.Append("=");
-							check = AL.fM(version) || !version.Equals("1.0");
+							check = AL.IsNullOrEmpty(version) || !version.Equals("1.0");
 							if (!check) {
 								body.Append(AL.fO(value));
 							}
@@ -98,7 +98,7 @@ namespace ceo190K {
 			else {
 				check = !postData.StartsWith("file://");
 				if (!check) {
-					check = !AL.fM(contentType);
+					check = !AL.IsNullOrEmpty(contentType);
 					if (!check) {
 						contentType = GuessContentType(StringHelpers.Substring(postData, 7));
 					}
@@ -106,7 +106,7 @@ namespace ceo190K {
 					body.Append(postData);
 				}
 				else {
-					check = !AL.fM(contentType);
+					check = !AL.IsNullOrEmpty(contentType);
 					if (!check) {
 						check = !AL.tL(method, "POST");
 						if (!check) {
@@ -119,7 +119,7 @@ namespace ceo190K {
 
 					check = !contentType.Equals("application/x-www-form-urlencoded");
 					if (!check) {
-						check = AL.fM(version) || !version.Equals("1.0");
+						check = AL.IsNullOrEmpty(version) || !version.Equals("1.0");
 						if (!check) {
 							body.Append(AL.fO(postData));
 						}
@@ -138,7 +138,7 @@ namespace ceo190K {
 				client.r(body.ToString());
 			}
 
-			check = AL.fM(version) || !version.Equals("1.0") && !version.Equals("2.0");
+			check = AL.IsNullOrEmpty(version) || !version.Equals("1.0") && !version.Equals("2.0");
 			if (!check) {
 				OAuthRequestSettings oauth = OAuthRequestSettings.js(context);
 				oauth.Pw(contentType);

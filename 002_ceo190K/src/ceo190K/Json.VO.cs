@@ -184,7 +184,7 @@ namespace ceo190K {
 						structure.T();
 						return;
 					}
-				} else if (!AL.fM(token) && (h.X() == FirstFlatMode || h.X() == SecondFlatMode)) {
+				} else if (!AL.IsNullOrEmpty(token) && (h.X() == FirstFlatMode || h.X() == SecondFlatMode)) {
 
 				} else {
 					if (!structure.E()) {
@@ -208,10 +208,10 @@ namespace ceo190K {
 						this.SendObjects();
 						// With no column-name path, or one equal to the object path, the column
 						// list is complete once the first object has been sent.
-						if (AL.fM(this.ama) || this.ama.Equals(this.alz))
+						if (AL.IsNullOrEmpty(this.ama) || this.ama.Equals(this.alz))
 							amj = true;
 					} else if (amf.N() && (amk && AL.Wm(amf.I(), path + "/" + VL.V) || amf.I().Equals(path))) {
-						if (AL.fM(this.amb) || !token.Equals("}")) {
+						if (AL.IsNullOrEmpty(this.amb) || !token.Equals("}")) {
 							amf.r();
 							b = -1;
 							if (aml && !amf.N() && amf.u() && !VL.E(this.h, depth)) {
@@ -235,7 +235,7 @@ namespace ceo190K {
 			} else {
 				// An empty token counts as a column slot in a row; it moves b forward even though
 				// no value is stored.
-				if (AL.fM(token)) {
+				if (AL.IsNullOrEmpty(token)) {
 					emptyText = true;
 					if (ame.N() && path.Equals(ame.I())) {
 						try {
@@ -247,7 +247,7 @@ namespace ceo190K {
 						}
 					} else if (amf.N())
 						b++;
-				} else if (amf.N() && (!AL.fM(amb))) {
+				} else if (amf.N() && (!AL.IsNullOrEmpty(amb))) {
 					if (amk && AL.Wm(amb, path))
 						b++;
 					else {
@@ -314,7 +314,7 @@ namespace ceo190K {
 					// the prefix, e.g. "id" becomes "p:id".
 					if (amh && amd.ContainsKey(name))
 						name = (string) this.amd.Get(name);
-					else if (!AL.fM(columnPrefix))
+					else if (!AL.IsNullOrEmpty(columnPrefix))
 						name = columnPrefix + ":" + name;
 					aly.Add(name);
 					ame.G(path, this.columnTag, name);
@@ -335,7 +335,7 @@ namespace ceo190K {
 					// rejected.
 					if (b < 0 || (b >= aly.V()))
 						throw new OperationException("JsonStreamRow", "Invalid column index (" + b + ") for the identified columns (size = " + aly.V() + ").");
-					if (amk && !AL.fM(amb))
+					if (amk && !AL.IsNullOrEmpty(amb))
 						amf.G(amb + "[" + b + "]", aly.H(b), value);
 					else amf.G(path + "[" + b + "]", aly.H(b), value);
 				}

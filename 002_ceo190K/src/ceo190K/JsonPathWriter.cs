@@ -40,7 +40,7 @@ namespace ceo190K
 				// skipped below.
 				string[] parts = AL.OE(xpath, false, '/');
 				string text = value;
-				if (!AL.fM(text)) {
+				if (!AL.IsNullOrEmpty(text)) {
 					if (type == JsonNode.F) text = this.EncodeValue(value);
 					else if (type == JsonNode.akk) text = text.Trim();
 				}
@@ -192,7 +192,7 @@ namespace ceo190K
 									// An unnamed child holds the text when asTextNode is set or
 									// the text is empty; otherwise the value is stored on the node
 									// itself.
-									if (asTextNode || AL.fM(text)) {
+									if (asTextNode || AL.IsNullOrEmpty(text)) {
 										child = new JsonNode(name,"",type);
 										JsonNode leaf = new JsonNode("",text);
 										child.D(leaf);

@@ -313,11 +313,11 @@ namespace ceo190K {
 			EvdeFen.Sql.SqlQueryStatement select = parser.GetSelect();
 			EvdeFen.Sql.SqlTable table = select.GetTable();
 			TypedHashtable<string, TableColumns> tableMetadata = new TypedHashtable<string, TableColumns>();
-			condition = table != null && !AL.fM(table.GetName());
+			condition = table != null && !AL.IsNullOrEmpty(table.GetName());
 			if (condition)
 			{
 				EvdeFen.Sql.ColumnInfo[] columns = this.GetColumns(table.GetCatalog(), table.GetSchema(), table.GetName());
-				condition = !AL.fM(select.GetTableName());
+				condition = !AL.IsNullOrEmpty(select.GetTableName());
 				if (condition)
 				{
 					// The metadata is keyed by the lower-cased table name as written in the query.
@@ -835,7 +835,7 @@ namespace ceo190K {
 					{
 						OperationItem row = MetadataRows.G();
 						// Without a key column, the entry's own Id field is read.
-						row.yh("Id", entry.nX(AL.fM(keyColumn) ? "Id" : keyColumn));
+						row.yh("Id", entry.nX(AL.IsNullOrEmpty(keyColumn) ? "Id" : keyColumn));
 						row.yh("Batch", batch);
 						row.yh("Operation", operation);
 						// A Message is only set for a failed entry with a non-empty error message.
@@ -846,10 +846,10 @@ namespace ceo190K {
 						{
 							string errorMessage = entry.nX("ErrorMessage");
 							string errorStatusCode = entry.nX("ErrorStatusCode");
-							condition = !AL.fM(errorMessage);
+							condition = !AL.IsNullOrEmpty(errorMessage);
 							if (condition)
 							{
-								string message = AL.fM(errorStatusCode) ? "FAILED" : $"{errorStatusCode}:{errorMessage}";
+								string message = AL.IsNullOrEmpty(errorStatusCode) ? "FAILED" : $"{errorStatusCode}:{errorMessage}";
 								row.yh("Message", message);
 							}
 						}
@@ -878,7 +878,7 @@ namespace ceo190K {
 						int statusCodeIndex = metadata.u("ErrorStatusCode", null);
 						int messageIndex = metadata.u("ErrorMessage", null);
 						// -1 means no key column, and then the Id cell is left unset.
-						int keyIndex = AL.fM(keyColumn) ? -1 : metadata.u(keyColumn, null);
+						int keyIndex = AL.IsNullOrEmpty(keyColumn) ? -1 : metadata.u(keyColumn, null);
 						while (resultSet.Next())
 						{
 							OperationItem row = MetadataRows.G();
@@ -894,10 +894,10 @@ namespace ceo190K {
 							{
 								string errorMessage = (string)resultSet.GetValue(messageIndex, 16);
 								string errorStatusCode = (string)resultSet.GetValue(statusCodeIndex, 16);
-								condition = !AL.fM(errorMessage);
+								condition = !AL.IsNullOrEmpty(errorMessage);
 								if (condition)
 								{
-									string message = AL.fM(errorStatusCode) ? "FAILED" : $"{errorStatusCode}:{errorMessage}";
+									string message = AL.IsNullOrEmpty(errorStatusCode) ? "FAILED" : $"{errorStatusCode}:{errorMessage}";
 									row.yh("Message", message);
 								}
 							}
@@ -1187,7 +1187,7 @@ namespace ceo190K {
 				}
 				// The extension name is preferred. The type-code mapping is used when there is no
 				// extension or it returns an empty name.
-				condition = AL.fM(dataTypeName);
+				condition = AL.IsNullOrEmpty(dataTypeName);
 				if (condition)
 				{
 					dataTypeName = DataTypeNames.tz(dataType);
@@ -1335,7 +1335,7 @@ namespace ceo190K {
 			{
 				procedures.j(5, this.procedurePattern, "ProcedureName");
 			}
-			condition = !AL.fM(procedureType);
+			condition = !AL.IsNullOrEmpty(procedureType);
 			if (condition)
 			{
 				procedures.j(5, procedureType, "ProcedureType");
@@ -1375,7 +1375,7 @@ namespace ceo190K {
 			}
 			// A plain parameter name criterion is applied after the column pattern, so both must
 			// match.
-			condition = !AL.fM(parameterName);
+			condition = !AL.IsNullOrEmpty(parameterName);
 			if (condition)
 			{
 				procedureParameters.j(5, parameterName, "ColumnName");
@@ -1423,7 +1423,7 @@ namespace ceo190K {
 			EvdeFen.Sql.SqlReplicateStatement replicate = null;
 			// With no Query criterion, replicate stays null and the status for all replications is
 			// listed.
-			bool condition = !AL.fM(query);
+			bool condition = !AL.IsNullOrEmpty(query);
 			if (condition)
 			{
 				replicate = EvdeFen.Sql.SqlParser.Parse(query).GetReplicate();
@@ -2010,7 +2010,7 @@ namespace ceo190K {
 						{
 							throw new OperationException("ParseReference", XI.u("CustomizedSysTableOrViewColumns value is invalid."));
 						}
-						condition = AL.fM(name) || AL.fM(infoKey);
+						condition = AL.IsNullOrEmpty(name) || AL.IsNullOrEmpty(infoKey);
 						if (condition)
 						{
 							continue;
@@ -2067,7 +2067,7 @@ namespace ceo190K {
 				row.yh("IsKey", "true");
 				row.yh("IsForeignKey", "false");
 				string primaryKeyName = column.GetExtraInfo("PrimaryKeyName");
-				bool condition = !AL.fM(primaryKeyName);
+				bool condition = !AL.IsNullOrEmpty(primaryKeyName);
 				if (condition)
 				{
 					row.yh("PrimaryKeyName", primaryKeyName);
@@ -2376,7 +2376,7 @@ namespace ceo190K {
 		/// </summary>
 		private static string FormatStringFunctions(string functions)
 		{
-			bool condition = AL.fM(functions);
+			bool condition = AL.IsNullOrEmpty(functions);
 			if (condition)
 			{
 				return "ASCII,CHAR,CONCAT,LEFT,LTRIM,REPLACE,RIGHT,RTRIM,SOUNDEX,SPACE,SUBSTRING";
@@ -2401,7 +2401,7 @@ namespace ceo190K {
 
 		private static string FormatNumericFunctions(string functions)
 		{
-			bool condition = AL.fM(functions);
+			bool condition = AL.IsNullOrEmpty(functions);
 			if (condition)
 			{
 				return "ABS,ACOS,ASIN,ATAN,CEILING,COS,COT,DEGREES,EXP,FLOOR,LOG,LOG10,PI,POWER,RADIANS,RAND,ROUND,SIGN,SIN,SQRT,TAN";
@@ -2426,7 +2426,7 @@ namespace ceo190K {
 
 		private static string FormatTimeDateFunctions(string functions)
 		{
-			bool condition = AL.fM(functions);
+			bool condition = AL.IsNullOrEmpty(functions);
 			if (condition)
 			{
 				return "CURRENT_DATE,CURRENT_TIMESTAMP,MONTH,YEAR";
@@ -2481,7 +2481,7 @@ namespace ceo190K {
 		/// </summary>
 		private static string IsUpdateable(EvdeFen.Sql.TableInfo table, string tableType)
 		{
-			bool condition = AL.fM(tableType);
+			bool condition = AL.IsNullOrEmpty(tableType);
 			if (condition)
 			{
 				tableType = table.GetTableType();

@@ -132,7 +132,7 @@ namespace ceo190K
          }
          catch (Exception e)
          {
-            if ( !AL.fM(responseString) && responseString.IndexOf("<s:Fault>") > -1)
+            if ( !AL.IsNullOrEmpty(responseString) && responseString.IndexOf("<s:Fault>") > -1)
             {
                fieldXPathsByXPath.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
                fieldXPathsByXPath.Put("/Envelope/Body/Fault/faultstring", "MessageText");
@@ -183,7 +183,7 @@ namespace ceo190K
 
             for (int i = 0; i < processXRes.Length; i++)
             {
-            if (!AL.fM(processXRes[i].nX("displayname")))
+            if (!AL.IsNullOrEmpty(processXRes[i].nX("displayname")))
             {
                FolderID = processXRes[i].nX("folderid");
 

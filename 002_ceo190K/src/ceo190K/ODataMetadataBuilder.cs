@@ -33,7 +33,7 @@ namespace ceo190K {
 
             // Table info is fetched only when a table is named and either views or resource URLs
             // need it.
-            if (!AL.fM(tableName) && (navigationPropertiesAsViews || allowResourceUrl)) {
+            if (!AL.IsNullOrEmpty(tableName) && (navigationPropertiesAsViews || allowResourceUrl)) {
                 tableInfo = QueryHelpers.Y(connection, connection.nU("tablename"), true);
             }
 
@@ -66,7 +66,7 @@ namespace ceo190K {
 
             columnSize = ddd.GetConnectionProperty("ColumnSize");
             defaultColumnSize = ddd.GetConnectionProperty("DefaultColumnSize");
-            if (!AL.fM(tableName)) {
+            if (!AL.IsNullOrEmpty(tableName)) {
                 LoadTableHrefs();
             }
 
@@ -76,7 +76,7 @@ namespace ceo190K {
 
                 foreach (TableInfo table in tables) {
                     // Only tables whose real name differs from their listed name are remapped.
-                    if (!AL.fM(table.GetExtraInfo("other:TableRealName")) && !AL.EqualsIgnoreCase(table.GetExtraInfo("other:TableRealName"), table.GetTableName())) {
+                    if (!AL.IsNullOrEmpty(table.GetExtraInfo("other:TableRealName")) && !AL.EqualsIgnoreCase(table.GetExtraInfo("other:TableRealName"), table.GetTableName())) {
                         realTableNames.Put(table.GetExtraInfo("other:TableRealName"), table.GetTableName());
                     }
                 }
@@ -89,11 +89,11 @@ namespace ceo190K {
 
             // With neither an entity type nor a table name, every entity set is listed. Navigation
             // tables skip the two single-table cases.
-            if (AL.fM(entityTypeName) && AL.fM(odataTableName)) {
+            if (AL.IsNullOrEmpty(entityTypeName) && AL.IsNullOrEmpty(odataTableName)) {
                 this.AddAllTables(metadata, connection);
-            } else if (!isNavigationTable && !AL.fM(entityTypeName) && !AL.fM(odataTableName)) {
+            } else if (!isNavigationTable && !AL.IsNullOrEmpty(entityTypeName) && !AL.IsNullOrEmpty(odataTableName)) {
                 this.AddEntityTypeTable(metadata, connection, entityTypeName, odataTableName, null);
-            } else if (!isNavigationTable && !AL.fM(odataTableName)) {
+            } else if (!isNavigationTable && !AL.IsNullOrEmpty(odataTableName)) {
                 this.AddNamedTable(metadata, connection, odataTableName);
             }
 
@@ -103,7 +103,7 @@ namespace ceo190K {
             }
 
             // The detected OData version is stored only if none is recorded yet.
-            if (AL.fM(ddd.GetConnectionProperty("_DetectedODataVersion"))) {
+            if (AL.IsNullOrEmpty(ddd.GetConnectionProperty("_DetectedODataVersion"))) {
                 ddd.SetConnectionProperty("_DetectedODataVersion", metadata.I + "");
             }
         }
@@ -114,7 +114,7 @@ namespace ceo190K {
 
                 foreach (TableInfo table in tables) {
                     string href = table.GetExtraInfo("other:TableHref");
-                    if (!AL.fM(href)) {
+                    if (!AL.IsNullOrEmpty(href)) {
                         // Href trimming keeps the last path segment. "a/b/Orders/" loses its
                         // trailing slash and becomes "Orders", which is then mapped to the table
                         // name.
@@ -218,7 +218,7 @@ namespace ceo190K {
         /// entity's own properties. Only the first schema that resolves the base type is used.
         /// </summary>
         protected internal virtual void AddEntityColumns(EdmModel metadata, OperationContext connection, string table, EdmEntityType entity, EdmSchema root, EdmEntitySet link, string entityType) {
-            if (!AL.fM(entity.k)) {
+            if (!AL.IsNullOrEmpty(entity.k)) {
                 foreach (EdmSchema candidate in metadata.U) {
                     EdmEntityType baseEntity = ODataRequestBuilder.Z(candidate, entity.k);
                     if (baseEntity != null) {
@@ -273,7 +273,7 @@ namespace ceo190K {
                         SimpleList<ODataColumn> columns = new SimpleList<ODataColumn>();
                         // The navigation property's own namespace is used when present, and
                         // otherwise the parent entity's namespace.
-                        EdmEntityType target = this.FindNavigationEntity(metadata, navProperty, !AL.fM(navProperty.Q) ? navProperty.Q : link.b.G);
+                        EdmEntityType target = this.FindNavigationEntity(metadata, navProperty, !AL.IsNullOrEmpty(navProperty.Q) ? navProperty.Q : link.b.G);
                         if (target == null) {
                             continue;
                         }
@@ -308,7 +308,7 @@ namespace ceo190K {
         protected internal void AddParentKeyColumns(EdmModel metadata, string parentTable, EdmEntityType target, string viewName, SimpleList<ODataColumn> columns, EdmEntityType parentEntity) {
             // Parent base types are resolved first, by direct key lookup in each schema, so
             // inherited keys are included.
-            if (!AL.fM(parentEntity.k)) {
+            if (!AL.IsNullOrEmpty(parentEntity.k)) {
                 foreach (EdmSchema root in metadata.U) {
                     if (root.B.ContainsKey(parentEntity.k)) {
                         AddParentKeyColumns(metadata, parentTable, target, viewName, columns, root.B.Get(parentEntity.k));
@@ -353,7 +353,7 @@ namespace ceo190K {
         }
 
         protected internal void AddBaseTypeColumns(SimpleList<ODataColumn> columns, EdmModel metadata, string table, EdmEntityType entity, EdmProperty property, string prefix, string typePath, bool expandComplex, string columnTable, TypedHashtable<string, bool> visited, string entityType) {
-            if (!AL.fM(entity.k)) {
+            if (!AL.IsNullOrEmpty(entity.k)) {
                 foreach (EdmSchema root in metadata.U) {
                     EdmEntityType baseEntity = ODataRequestBuilder.Z(root, entity.k);
                     if (baseEntity != null) {
@@ -433,14 +433,14 @@ namespace ceo190K {
             column.H = property.a;
             column.t = property.x;
             column.R = property.U;
-            column.v = !AL.fM(entityType) ? StripNamespace(entityType) : StripNamespace(entity.M);
+            column.v = !AL.IsNullOrEmpty(entityType) ? StripNamespace(entityType) : StripNamespace(entity.M);
             column.j = entity.G;
             column.dgh = property.E;
             if (property.t != null && (property.t is EdmEnumType)) {
                 column.S = true;
             }
 
-            if (AL.fM(prefix)) {
+            if (AL.IsNullOrEmpty(prefix)) {
                 for (int i = 0; i < entity.U.V(); i++) {
                     EdmNavigationProperty navProperty = entity.U.H(i);
                     if (navProperty.K == null) {
@@ -454,7 +454,7 @@ namespace ceo190K {
                         // this column. It skips the case where the constraint already points back
                         // at this same table and column. After the first matching constraint the
                         // loop over this navigation property's constraints ends.
-                        if (!AL.fM(dependentName) && dependentName.Equals(column.f) && (!constraint.C.Equals(column.q) || !constraint.J.Equals(column.A))) {
+                        if (!AL.IsNullOrEmpty(dependentName) && dependentName.Equals(column.f) && (!constraint.C.Equals(column.q) || !constraint.J.Equals(column.A))) {
                             EdmAssociation association = constraint.Q;
                             string targetSet = null;
                             string targetType = null;
@@ -491,7 +491,7 @@ namespace ceo190K {
                             break;
                         }
 
-                        if (!AL.fM(constraint.p) && column.f.Equals(constraint.p)) {
+                        if (!AL.IsNullOrEmpty(constraint.p) && column.f.Equals(constraint.p)) {
                             EdmEntitySet target = this.FindNavigationTarget(metadata, navProperty, entity.G);
 
                             if (target != null) {
@@ -539,9 +539,9 @@ namespace ceo190K {
             bool isExposed = false;
             // When the navigation property has no entity set, the set bound on the link is used.
             // Only a non-empty value from the link counts as exposed.
-            if (AL.fM(column.P) && link != null && link.d.ContainsKey(navProperty.P)) {
+            if (AL.IsNullOrEmpty(column.P) && link != null && link.d.ContainsKey(navProperty.P)) {
                 column.P = link.d.Get(navProperty.P);
-                if (!AL.fM(column.P)) {
+                if (!AL.IsNullOrEmpty(column.P)) {
                     isExposed = true;
                 }
             }
@@ -551,14 +551,14 @@ namespace ceo190K {
             column.dgj = navProperty.C;
             // If there is still no exposed set, the set is looked up from the navigation type. If
             // found, it replaces any earlier value.
-            if (AL.fM(column.P) || !isExposed) {
+            if (AL.IsNullOrEmpty(column.P) || !isExposed) {
                 EdmEntitySet target = this.FindNavigationTarget(metadata, navProperty, column.j);
                 if (target != null) {
                     column.P = target.K;
                     isExposed = true;
                 }
             }
-            if (!AL.fM(column.P) && isExposed) {
+            if (!AL.IsNullOrEmpty(column.P) && isExposed) {
                 column.X = column.P;
             }
 
@@ -567,7 +567,7 @@ namespace ceo190K {
 
         private EdmEntitySet FindNavigationTarget(EdmModel metadata, EdmNavigationProperty navProperty, string schemaNamespace) {
             EdmEntitySet target = null;
-            if (!AL.fM(navProperty.R)) {
+            if (!AL.IsNullOrEmpty(navProperty.R)) {
                 string typeName = navProperty.R;
                 if (navProperty.R.IndexOf('.') > 0) {
                     // The navigation type is split at its last dot. "NS.Sub.Order" gives namespace
@@ -600,7 +600,7 @@ namespace ceo190K {
 
         private EdmEntityType FindNavigationEntity(EdmModel metadata, EdmNavigationProperty navProperty, string schemaNamespace) {
             EdmEntityType entity = null;
-            if (!AL.fM(navProperty.R)) {
+            if (!AL.IsNullOrEmpty(navProperty.R)) {
                 string typeName = navProperty.R;
                 // Uses the same last-dot split as FindNavigationTarget. The full name,
                 // namespace-qualified name and both schema aliases are tried in that order.
@@ -689,10 +689,10 @@ namespace ceo190K {
         /// for time types or 36 for Guid, and otherwise DefaultColumnSize or empty.
         /// </summary>
         private string GetColumnSize(string dataType, string configuredSize, string defaultSize, string maxLength) {
-            string size = AL.fM(defaultSize) ? "" : defaultSize;
-            if (!AL.fM(configuredSize)) {
+            string size = AL.IsNullOrEmpty(defaultSize) ? "" : defaultSize;
+            if (!AL.IsNullOrEmpty(configuredSize)) {
                 size = configuredSize;
-            } else if (!AL.fM(maxLength) && AL.Mc(maxLength)) {
+            } else if (!AL.IsNullOrEmpty(maxLength) && AL.Mc(maxLength)) {
                 size = maxLength;
             } else if (dataType.EndsWith("Edm.Time") || dataType.EndsWith("Edm.TimeOfDay")) {
                 size = "60";
@@ -704,7 +704,7 @@ namespace ceo190K {
 
         protected internal virtual void AddPseudoColumns(string entityType, string schemaNamespace, string table) {
             string pseudoColumns = ddd.GetConnectionProperty("pseudocolumns");
-            if (!AL.fM(pseudoColumns)) {
+            if (!AL.IsNullOrEmpty(pseudoColumns)) {
                 // Filter, DirectURL, HTTPMethod and URLType are added only when the pseudocolumns
                 // setting contains "*". Each is skipped if a real column already uses that name.
                 if (pseudoColumns.Contains("*")) {
@@ -853,16 +853,16 @@ namespace ceo190K {
                 dcy.Ul("other:isnavigation", "true");
             }
 
-            if (!AL.fM(column.P)) {
+            if (!AL.IsNullOrEmpty(column.P)) {
                 dcy.Ul("other:navigationentityset", column.P);
             }
 
             // A navigation target that is exposed as a table is named as the child table. One that
             // has a set but is not exposed is marked NOTEXPOSED.
-            if (!AL.fM(column.X)) {
+            if (!AL.IsNullOrEmpty(column.X)) {
                 dcy.Ul("other:navgationreftable", column.X);
                 dcy.Ul("other:childtable", column.X);
-            } else if (!AL.fM(column.P)) {
+            } else if (!AL.IsNullOrEmpty(column.P)) {
                 dcy.Ul("other:childtable", "NOTEXPOSED");
             }
 
@@ -888,11 +888,11 @@ namespace ceo190K {
                 dcy.Ul("other:reflectvalue", "true");
             }
 
-            if (!AL.fM(column.G)) {
+            if (!AL.IsNullOrEmpty(column.G)) {
                 dcy.Ul("other:parententityset", column.G);
             }
 
-            if (!AL.fM(column.O)) {
+            if (!AL.IsNullOrEmpty(column.O)) {
                 dcy.Ul("other:navproperty", column.O);
             }
 

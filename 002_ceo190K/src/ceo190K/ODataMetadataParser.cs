@@ -25,7 +25,7 @@ namespace ceo190K {
         public ODataMetadataParser(OperationContext settings) {
             dfv = settings;
             string url = settings.nU("url");
-            if (!AL.fM(settings.nU(""))) {
+            if (!AL.IsNullOrEmpty(settings.nU(""))) {
                 url = settings.nU("");
             }
             if (!url.EndsWith("/")) {
@@ -106,7 +106,7 @@ namespace ceo190K {
         }
 
         public static string r(string url) {
-            if (AL.fM(url)) {
+            if (AL.IsNullOrEmpty(url)) {
                 return "-1.0";
             }
             if (!url.EndsWith("/")) {
@@ -116,7 +116,7 @@ namespace ceo190K {
         }
 
         public static bool T(string url) {
-            if (AL.fM(url)) {
+            if (AL.IsNullOrEmpty(url)) {
                 return false;
             }
             if (!url.EndsWith("/")) {
@@ -126,7 +126,7 @@ namespace ceo190K {
         }
 
         public static bool S(string url) {
-            if (AL.fM(url)) {
+            if (AL.IsNullOrEmpty(url)) {
                 return false;
             }
             if (!url.EndsWith("/")) {
@@ -136,7 +136,7 @@ namespace ceo190K {
         }
 
         public static bool m(string url) {
-            if (AL.fM(url)) {
+            if (AL.IsNullOrEmpty(url)) {
                 return false;
             }
             if (!url.EndsWith("/")) {
@@ -184,7 +184,7 @@ namespace ceo190K {
                         entityType.K.Sort(new EdmProperty());
                         entityType.U.Sort(new EdmNavigationProperty());
                         foreach (EdmNavigationProperty navigation in entityType.U) {
-                            if (AL.fM(navigation.B) || navigation.K != null && navigation.K.V() != 0) {
+                            if (AL.IsNullOrEmpty(navigation.B) || navigation.K != null && navigation.K.V() != 0) {
                                 continue;
                             }
                             foreach (EdmSchema other in metadata.U) {
@@ -283,7 +283,7 @@ namespace ceo190K {
         }
 
         private string ResolveAlias(string type) {
-            if (!AL.fM(type) && !AL.fM(currentSchema.I) && !AL.fM(currentSchema.C) && type.StartsWith(currentSchema.C + ".")) {
+            if (!AL.IsNullOrEmpty(type) && !AL.IsNullOrEmpty(currentSchema.I) && !AL.IsNullOrEmpty(currentSchema.C) && type.StartsWith(currentSchema.C + ".")) {
                 type = currentSchema.I + "." + StringHelpers.Substring(type, currentSchema.C.Length + 1);
             }
             return type;
@@ -328,7 +328,7 @@ namespace ceo190K {
                 currentPath = currentPath + "/" + StripPrefix(qualifiedName);
                 if (AL.EqualsIgnoreCase(currentPath, "/edmx")) {
                     string version = B.B("Version");
-                    if (!AL.fM(version) && version.Equals("4.0")) {
+                    if (!AL.IsNullOrEmpty(version) && version.Equals("4.0")) {
                         dga = 4d;
                         D(8, "Set detected ODataVersion based on $metadata to: " + dga);
                     }
@@ -337,10 +337,10 @@ namespace ceo190K {
                     double maxDataServiceVersion = -1d;
                     string versionText = B.B("DataServiceVersion");
                     string maxVersionText = B.B("MaxDataServiceVersion");
-                    if (!AL.fM(versionText)) {
+                    if (!AL.IsNullOrEmpty(versionText)) {
                         dataServiceVersion = AL.T(versionText, dataServiceVersion, System.Globalization.CultureInfo.InvariantCulture);
                     }
-                    if (!AL.fM(maxVersionText)) {
+                    if (!AL.IsNullOrEmpty(maxVersionText)) {
                         maxDataServiceVersion = AL.T(maxVersionText, maxDataServiceVersion, System.Globalization.CultureInfo.InvariantCulture);
                     }
                     if (dataServiceVersion > dga) {
@@ -388,7 +388,7 @@ namespace ceo190K {
                     function.F = B.B("EntitySetPath");
                     function.W = qualifiedName.Equals("Action");
                     string isBound = B.B("IsBound");
-                    if (!AL.fM(isBound)) {
+                    if (!AL.IsNullOrEmpty(isBound)) {
                         function.l = AL.ParseBool(isBound, function.s);
                     }
                     currentSchema.K.Add(function);
@@ -415,25 +415,25 @@ namespace ceo190K {
                         currentSchema.K.Add(function);
                     }
                     function.Q = true;
-                    if (AL.fM(function.b)) {
+                    if (AL.IsNullOrEmpty(function.b)) {
                         function.b = B.B("ReturnType");
                     }
-                    if (AL.fM(function.p)) {
+                    if (AL.IsNullOrEmpty(function.p)) {
                         function.p = B.B("EntitySet");
                     }
-                    if (AL.fM(function.F)) {
+                    if (AL.IsNullOrEmpty(function.F)) {
                         function.F = B.B("EntitySetPath");
                     }
                     string isBindable = B.B("IsBindable");
                     string isComposable = B.B("IsComposable");
                     string isSideEffecting = B.B("IsSideEffecting");
-                    if (!AL.fM(isBindable)) {
+                    if (!AL.IsNullOrEmpty(isBindable)) {
                         function.s = AL.ParseBool(isBindable, function.s);
                     }
-                    if (!AL.fM(isComposable)) {
+                    if (!AL.IsNullOrEmpty(isComposable)) {
                         function.O = AL.ParseBool(isComposable, function.O);
                     }
-                    if (!AL.fM(isSideEffecting)) {
+                    if (!AL.IsNullOrEmpty(isSideEffecting)) {
                         function.W = AL.ParseBool(isSideEffecting, function.W);
                     }
                     function.Y = B.B("HttpMethod");
@@ -454,19 +454,19 @@ namespace ceo190K {
                     string precision = B.B("Precision");
                     string scale = B.B("Scale");
                     string srid = B.B("SRID");
-                    if (!AL.fM(maxLength)) {
+                    if (!AL.IsNullOrEmpty(maxLength)) {
                         parameter.y = AL.Mr(maxLength);
                     }
-                    if (!AL.fM(nullable)) {
+                    if (!AL.IsNullOrEmpty(nullable)) {
                         parameter.dft = AL.ParseBool(nullable, parameter.dft);
                     }
-                    if (!AL.fM(precision) && AL.QJ(precision)) {
+                    if (!AL.IsNullOrEmpty(precision) && AL.QJ(precision)) {
                         parameter.T = AL.Mr(precision);
                     }
-                    if (!AL.fM(scale) && AL.QJ(scale)) {
+                    if (!AL.IsNullOrEmpty(scale) && AL.QJ(scale)) {
                         parameter.B = AL.Mr(scale);
                     }
-                    if (!AL.fM(srid)) {
+                    if (!AL.IsNullOrEmpty(srid)) {
                         parameter.dfu = AL.Mr(srid);
                     }
                     parameter.r = B.B("Mode");
@@ -503,10 +503,10 @@ namespace ceo190K {
                         column.e = ODataLiterals.G(B.B("Type"));
                         column.T = AL.ParseBool(B.B("Nullable"), true);
                         column.w = B.B("MaxLength");
-                        if (!AL.fM(B.B("Scale")) && AL.QJ(B.B("Scale"))) {
+                        if (!AL.IsNullOrEmpty(B.B("Scale")) && AL.QJ(B.B("Scale"))) {
                             column.x = AL.ParseInt(B.B("Scale"), column.x);
                         }
-                        if (!AL.fM(B.B("Precision")) && AL.QJ(B.B("Precision"))) {
+                        if (!AL.IsNullOrEmpty(B.B("Precision")) && AL.QJ(B.B("Precision"))) {
                             column.U = AL.ParseInt(B.B("Precision"), column.U);
                         }
                         for (int index = 0; index < B.S(); index++) {
@@ -555,7 +555,7 @@ namespace ceo190K {
                         EdmNavigationProperty navigation = new EdmNavigationProperty();
                         navigation.P = B.B("Name");
                         if (dga >= 4d) {
-                            if (!AL.fM(B.B("containstarget"))) {
+                            if (!AL.IsNullOrEmpty(B.B("containstarget"))) {
                                 navigation.x = AL.ParseBool(B.B("containstarget"), false);
                             }
                             navigation.H = B.B("Partner");
@@ -593,10 +593,10 @@ namespace ceo190K {
                         enumType.k = B.B("Name");
                         string isFlags = B.B("IsFlags");
                         string underlyingType = B.B("UnderlyingType");
-                        if (!AL.fM(isFlags)) {
+                        if (!AL.IsNullOrEmpty(isFlags)) {
                             enumType.B = AL.ParseBool(isFlags, false);
                         }
-                        if (!AL.fM(underlyingType)) {
+                        if (!AL.IsNullOrEmpty(underlyingType)) {
                             enumType.R = underlyingType;
                         }
                         enumType.i = currentSchema.I;
@@ -621,13 +621,13 @@ namespace ceo190K {
         public void i(string uri, string localName, string qualifiedName, bool isEmpty) {
             try {
                 qualifiedName = StripPrefix(qualifiedName);
-                if (getAnnotations && qualifiedName.Equals("EnumMember") && !AL.fM(currentText) && AL.EqualsIgnoreCase(currentPath, "/edmx/dataservices/schema/entitytype/property/annotation/enummember")) {
+                if (getAnnotations && qualifiedName.Equals("EnumMember") && !AL.IsNullOrEmpty(currentText) && AL.EqualsIgnoreCase(currentPath, "/edmx/dataservices/schema/entitytype/property/annotation/enummember")) {
                     EdmAnnotation annotation = currentEntityType.K.W().E.W();
                     if (annotation.K == null) {
                         annotation.K = new ODataList<string>();
                     }
                     annotation.K.Add(currentText);
-                } else if (getAnnotations && qualifiedName.Equals("String") && !AL.fM(currentText)) {
+                } else if (getAnnotations && qualifiedName.Equals("String") && !AL.IsNullOrEmpty(currentText)) {
                     if (AL.EqualsIgnoreCase(currentPath, "/edmx/dataservices/schema/entitytype/property/annotation/string")) {
                         EdmProperty column = currentEntityType.K.W();
                         if (column.E == null) {
@@ -682,7 +682,7 @@ namespace ceo190K {
 
         private void ApplyComplexType(EdmComplexType complexType, EdmProperty column, EdmEntityType entityType) {
             column.t = complexType;
-            if (AL.fM(complexType.b)) {
+            if (AL.IsNullOrEmpty(complexType.b)) {
                 return;
             }
             EdmComplexType baseType = null;

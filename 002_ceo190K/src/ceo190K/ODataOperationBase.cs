@@ -3,12 +3,12 @@ namespace ceo190K {
 	internal class ODataOperationBase {
 		protected internal ODataService C;
 		protected internal void H(OperationContext context) {
-			bool check = AL.fM(context.nU("odataversion"));
+			bool check = AL.IsNullOrEmpty(context.nU("odataversion"));
 			if (!check) {
 				this.C.yf(context.nU("odataversion"));
 			}
 
-			check = AL.fM(context.nU("format"));
+			check = AL.IsNullOrEmpty(context.nU("format"));
 			if (!check) {
 				this.C.yG(context.nU("format"));
 			}

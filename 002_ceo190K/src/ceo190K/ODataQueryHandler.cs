@@ -10,7 +10,7 @@ namespace ceo190K {
         public void T(OperationContext h) {
             if (ddq == null)
                 ddq = new ODataQueryTranslator();
-            if (AL.fM(X))
+            if (AL.IsNullOrEmpty(X))
                 X = w.nX("url");
             dea = ddd.eP("SupportsFormulas", dea);
             ddq.PF(ddd.eP("UseGMT", false));
@@ -28,7 +28,7 @@ namespace ceo190K {
             parser = (SqlParser)h.nn("query");
             TableInfo table = QueryHelpers.Y(h, parser.GetSelect().GetTableName(), true);
             String entitySet = null;
-            if (AL.fM(ddt))
+            if (AL.IsNullOrEmpty(ddt))
                 w.yh("entityset", entitySet = table.GetTableName());
             else
                 w.yh("entityset", entitySet = ddt);
@@ -46,13 +46,13 @@ namespace ceo190K {
             string kind = "Collection";
             bool parentIsSingle = false;
             if (!isNavigation) {
-                kind = AL.fM(table.GetExtraInfo("other:TableKind")) || "EntitySet".Equals(table.GetExtraInfo("other:TableKind")) ? "EntitySet" : "Singleton";
+                kind = AL.IsNullOrEmpty(table.GetExtraInfo("other:TableKind")) || "EntitySet".Equals(table.GetExtraInfo("other:TableKind")) ? "EntitySet" : "Singleton";
                 w.yh("parentType", kind);
             }
             bool hasUrl = false;
             bool parentFiltered = false;
             w.yh("urltype", "search");
-            if (!AL.fM(h.nU("id")) && dda) {
+            if (!AL.IsNullOrEmpty(h.nU("id")) && dda) {
                 w.yh("url", h.nU("id"));
                 w.yh("urltype", "id");
                 hasUrl = true;
@@ -105,7 +105,7 @@ namespace ceo190K {
                 ddu = false;
                 l = false;
                 U = false;
-                if (!AL.fM(idUrl))
+                if (!AL.IsNullOrEmpty(idUrl))
                     idUrl = "";
             }
             INextPageSink pageProvider = (INextPageSink)h.nn("pageprovider");
@@ -118,7 +118,7 @@ namespace ceo190K {
             String apply = ddq.N();
             // The key URL is used only for a plain search with no aggregation, no preset url in
             // ddr, filtering still on and a non-empty idUrl from the key lookup.
-            bool useIdUrl = AL.fM(apply) && s && !AL.fM(idUrl) && AL.fM(ddr) && "search".Equals(w.nX("urltype"));
+            bool useIdUrl = AL.IsNullOrEmpty(apply) && s && !AL.IsNullOrEmpty(idUrl) && AL.IsNullOrEmpty(ddr) && "search".Equals(w.nX("urltype"));
             if (ddx && !useIdUrl) {
                 pageSize = ddd.G("PageSize", 1000);
                 deb = 0;
@@ -127,7 +127,7 @@ namespace ceo190K {
                     // Without a next-row token the provider is only set up for its first call
                     // (size and a starting token) and the method returns before any URL or query
                     // option is built.
-                    if (AL.fM(h.nU("rows@next"))) {
+                    if (AL.IsNullOrEmpty(h.nU("rows@next"))) {
                         ((OffsetPageProvider)pageProvider).Q(false);
                         ((OffsetPageProvider)pageProvider).r(pageSize);
                         ((OffsetPageProvider)pageProvider).UM("foo");
@@ -142,15 +142,15 @@ namespace ceo190K {
                     }
                 }
             }
-            if (!AL.fM(h.nU("directurl"))) {
+            if (!AL.IsNullOrEmpty(h.nU("directurl"))) {
                 w.yh("directurl", h.nU("directurl"));
                 w.yh("url", h.nU("directurl"));
                 w.yh("urltype", "direct");
-                if (!AL.fM(h.nU("urltype")))
+                if (!AL.IsNullOrEmpty(h.nU("urltype")))
                     w.yh("urltype", h.nU("urltype"));
                 hasUrl = true;
             }
-            if (!AL.fM(h.nU("rows@next")) && !(pageProvider is OffsetPageProvider)) {
+            if (!AL.IsNullOrEmpty(h.nU("rows@next")) && !(pageProvider is OffsetPageProvider)) {
                 String nextRows = h.nU("rows@next");
                 pageIndex = 0;
                 if (limit > 0)
@@ -192,7 +192,7 @@ namespace ceo190K {
                 w.yh("keynames", keyNames.ToString());
                 w.yh("keytypes", keyTypes.ToString());
             }
-            if (AL.fM(w.nX("directurl"))) {
+            if (AL.IsNullOrEmpty(w.nX("directurl"))) {
                 String select = ddq.D();
                 if (limit > 0) {
                     if (U) {
@@ -216,7 +216,7 @@ namespace ceo190K {
                 // Key columns are appended to an explicit select list so that each row can still
                 // be identified. The check is a substring match, so a key whose name is contained
                 // in another selected name is not added again.
-                if (!AL.fM(select) && select.IndexOf('*') == -1) {
+                if (!AL.IsNullOrEmpty(select) && select.IndexOf('*') == -1) {
                     ICursor<ColumnInfo> keys = keyColumns.GetCursor();
                     try {
                         while (keys.MoveNext()) {
@@ -233,7 +233,7 @@ namespace ceo190K {
                 }
                 // With $apply, select and filter are cleared because the aggregation defines the
                 // shape. The orderby below is still sent.
-                if (!AL.fM(apply)) {
+                if (!AL.IsNullOrEmpty(apply)) {
                     base.q = false;
                     s = false;
                 }
@@ -252,14 +252,14 @@ namespace ceo190K {
                 w.yh("select", (base.q ? select : ""));
                 w.yh("filter", (s ? ddq.Q() : ""));
                 w.yh("apply", apply);
-                w.yh("orderby", ((ddu || !AL.fM(apply)) ? ddq.m() : ""));
+                w.yh("orderby", ((ddu || !AL.IsNullOrEmpty(apply)) ? ddq.m() : ""));
                 if (countMode.Equals("CountOnly"))
                     ddx = false;
                 w.yh("count", countMode);
             }
-            if (!AL.fM(h.nU("QueryOptions")))
+            if (!AL.IsNullOrEmpty(h.nU("QueryOptions")))
                 w.yh("customqueryoptions", h.nU("QueryOptions"));
-            if (!hasUrl && !AL.fM(v)) {
+            if (!hasUrl && !AL.IsNullOrEmpty(v)) {
                 w.yh("tablehref", v);
                 w.yh("url", ddr);
                 w.yh("urltype", dds);
@@ -268,7 +268,7 @@ namespace ceo190K {
                 if (!isNavigation) {
                     w.yh("kind", table.GetExtraInfo("other:TableKind"));
                 } else {
-                    if (AL.fM(w.nX("apply"))) {
+                    if (AL.IsNullOrEmpty(w.nX("apply"))) {
                         w.yh("kind", AL.EqualsIgnoreCase(table.GetExtraInfo("other:TableKind"), "navigation_set") ? "EntitySet" : "Singleton");
                         if (!parentIsSingle) {
                             if (!parentFiltered) {
@@ -284,14 +284,14 @@ namespace ceo190K {
                                 w.yh("parentType", "navigation_set".Equals(table.GetExtraInfo("other:TableKind")) ? "EntitySet" : "Singleton");
                             tableHref = StringHelpers.Substring(tableHref, 0, tableHref.LastIndexOf('/'));
                         }
-                    } else if (!AL.fM(tableHref)) {
+                    } else if (!AL.IsNullOrEmpty(tableHref)) {
                         ddy = StringHelpers.Substring(tableHref, tableHref.LastIndexOf('/') + 1);
                         tableHref = StringHelpers.Substring(tableHref, 0, tableHref.LastIndexOf("/"));
                     }
                 }
-                if (AL.fM(tableHref)) {
+                if (AL.IsNullOrEmpty(tableHref)) {
                     tableHref = h.nU("tablehref");
-                    if (AL.fM(tableHref))
+                    if (AL.IsNullOrEmpty(tableHref))
                         tableHref = X + AL.EscapeUrl(parser.GetSelect().GetTableName());
                 }
                 if (!parentFiltered) {
@@ -304,7 +304,7 @@ namespace ceo190K {
                 }
             }
             m(table);
-            if (!AL.fM(Q))
+            if (!AL.IsNullOrEmpty(Q))
                 w.yh("parenttype", Q);
             S(w);
             T(w, table);
@@ -319,7 +319,7 @@ namespace ceo190K {
             // "pageSize|cdataoffset=deb+pageSize", for example "1000|cdataoffset=2000" when deb is
             // 1000.
             if (keepPaging) {
-                if (!AL.fM(nextPage) && !nextPage.StartsWith("http")) {
+                if (!AL.IsNullOrEmpty(nextPage) && !nextPage.StartsWith("http")) {
                     if (nextPage.StartsWith("rabbithole=")) {
                         nextPage = ResolveRabbitHole(X, nextPage);
                     } else if (nextPage.Equals("cdataoffset")) {
@@ -329,15 +329,15 @@ namespace ceo190K {
                     }
                 }
                 if (pageProvider is OffsetPageProvider) {
-                    if (!AL.fM(nextPage) && nextPage.StartsWith("rabbithole="))
+                    if (!AL.IsNullOrEmpty(nextPage) && nextPage.StartsWith("rabbithole="))
                         FollowRabbitHole();
                     ((OffsetPageProvider)pageProvider).UM("cdataoffset=" + (nextOffset++));
                 } else
                     ((NextLinkPageProvider)pageProvider).UM(nextPage);
             } else {
-                if (!AL.fM(currentPage) && usesPageProvider) {
+                if (!AL.IsNullOrEmpty(currentPage) && usesPageProvider) {
                     if (pageProvider is OffsetPageProvider) {
-                        if (!AL.fM(nextPage) && nextPage.StartsWith("rabbithole="))
+                        if (!AL.IsNullOrEmpty(nextPage) && nextPage.StartsWith("rabbithole="))
                             FollowRabbitHole();
                         ((OffsetPageProvider)pageProvider).UM(currentPage);
                     } else
@@ -353,12 +353,12 @@ namespace ceo190K {
         /// empty the stored link becomes the next page.
         /// </summary>
         private void FollowRabbitHole() {
-            if (!AL.fM(nextPage)) {
+            if (!AL.IsNullOrEmpty(nextPage)) {
                 String url = SetDirectUrl(nextPage);
                 nextPage = "";
-                if (!AL.fM(rabbitHole) && !url.Contains("$expand")) {
+                if (!AL.IsNullOrEmpty(rabbitHole) && !url.Contains("$expand")) {
                     dcy.ci(new ODataGetOperation(), w, this);
-                    if (AL.fM(nextPage))
+                    if (AL.IsNullOrEmpty(nextPage))
                         nextPage = rabbitHole;
                 }
             }
@@ -395,7 +395,7 @@ namespace ceo190K {
             int index = parameters.ns("elementmap:path");
             foreach (ColumnInfo column in columns) {
                 if (isNavigation && column.GetIsKey()) {
-                    if (!AL.fM(column.GetExtraInfo("other:internalcolumnname")) && !AL.fM(column.GetExtraInfo("other:parententityset"))) {
+                    if (!AL.IsNullOrEmpty(column.GetExtraInfo("other:internalcolumnname")) && !AL.IsNullOrEmpty(column.GetExtraInfo("other:parententityset"))) {
                         parameters.ch("elementmap:path", column.GetExtraInfo("other:internalcolumnname"), index);
                         parameters.ch("elementmap:name", column.GetColumnName(), index);
                         index++;
@@ -403,7 +403,7 @@ namespace ceo190K {
                 } else {
                     if (AL.ParseBool(column.GetExtraInfo("other:iscollection"), false)) {
                         String name = column.GetColumnName();
-                        if (!AL.fM(column.GetExtraInfo("other:internalcolumnname")))
+                        if (!AL.IsNullOrEmpty(column.GetExtraInfo("other:internalcolumnname")))
                             name = column.GetExtraInfo("other:internalcolumnname");
                         collections.Append((collections.Length() > 0 ? "," : "") + name);
                     }
@@ -427,7 +427,7 @@ namespace ceo190K {
             String tableHref = table.GetExtraInfo("other:TableHref");
             String entitySet = StringHelpers.Substring(tableHref, tableHref.LastIndexOf('/') + 1);
             String parentName = null;
-            bool noParentName = AL.fM(table.GetExtraInfo("other:TableParentName"));
+            bool noParentName = AL.IsNullOrEmpty(table.GetExtraInfo("other:TableParentName"));
             if (!noParentName)
                 parentName = table.GetExtraInfo("other:TableParentName");
             else {
@@ -441,7 +441,7 @@ namespace ceo190K {
                 bool useIdUrl = dda;
                 dda = false;
                 String url = base.l(filters, QueryHelpers.Y(query, parentName, false), W(), false, query.qa(), "");
-                if (!AL.fM(url)) {
+                if (!AL.IsNullOrEmpty(url)) {
                     CollectParentKeys(columns, this.j, query.qa());
                     dda = useIdUrl;
                     w.yh("url", url);
@@ -467,26 +467,26 @@ namespace ceo190K {
             foreach (ColumnInfo column in columns) {
                 if (column.GetIsKey() && ODataRequestBuilder.x(column)) {
                     String value = parameters.nX(column.GetColumnName());
-                    if (!AL.fM(value))
+                    if (!AL.IsNullOrEmpty(value))
                         values.Put(column.GetColumnName(), value);
                 }
             }
         }
         private static void CollectReflectValues(ColumnInfo[] columns, String property, OperationContext query, SqlConditionNode criteria, TypedHashtable<String, String> values) {
             foreach (ColumnInfo column in columns) {
-                if (!AL.fM(column.GetExtraInfo(property)) && AL.ParseBool(column.GetExtraInfo(property), false)) {
+                if (!AL.IsNullOrEmpty(column.GetExtraInfo(property)) && AL.ParseBool(column.GetExtraInfo(property), false)) {
                     if (query.nU(column.GetColumnName()) != null)
                         values.Put(column.GetColumnName(), query.nU(column.GetColumnName()));
                     else if (criteria != null) {
                         String value = QueryHelpers.Tv(criteria, column.GetColumnName());
-                        if (!AL.fM(value))
+                        if (!AL.IsNullOrEmpty(value))
                             values.Put(column.GetColumnName(), value);
                     }
                 }
             }
         }
         protected internal virtual void m(TableInfo h) {
-            if (!AL.fM(ddg)) {
+            if (!AL.IsNullOrEmpty(ddg)) {
                 TableColumns columns = QueryHelpers.J(dcy, h.GetCatalogName(), h.GetSchemaName(), h.GetTableName());
                 for (int index = 0; index < columns.B(); index++) {
                     ColumnInfo column = columns.N(index);
@@ -518,31 +518,31 @@ namespace ceo190K {
             }
             pageIndex++;
             currentPage = nextPage;
-            if (isFirstPage && !AL.fM(result.nX("meta:keeppaging"))) {
+            if (isFirstPage && !AL.IsNullOrEmpty(result.nX("meta:keeppaging"))) {
                 keepPaging = true;
                 nextPage = result.nX("meta:keeppaging");
             } else {
                 // A new next link is taken only when none is pending or a rabbithole is queued. A
                 // page link and a queued rabbithole are combined as "rabbithole=link|rest".
-                if ((AL.fM(nextPage) || !AL.fM(rabbitHole)) && result.ne()) {
+                if ((AL.IsNullOrEmpty(nextPage) || !AL.IsNullOrEmpty(rabbitHole)) && result.ne()) {
                     ObjectList rows = (ObjectList)result.nt();
                     if (ddw)
                         nextPage = ODataRequestBuilder.L(result, w);
                     else {
                         if (result.nc().ContainsKey("meta:nextpage")) {
                             String link = result.nX("meta:nextpage");
-                            if (!AL.fM(rabbitHole) && !AL.fM(link))
+                            if (!AL.IsNullOrEmpty(rabbitHole) && !AL.IsNullOrEmpty(link))
                                 nextPage = "rabbithole=" + (link.StartsWith("rabbithole=") ? StringHelpers.Substring(link, 11) : link) + "|" + StringHelpers.Substring(rabbitHole, 11);
-                            else if (!AL.fM(link))
+                            else if (!AL.IsNullOrEmpty(link))
                                 nextPage = link;
-                            else if (!AL.fM(rabbitHole))
+                            else if (!AL.IsNullOrEmpty(rabbitHole))
                                 nextPage = rabbitHole;
                         } else {
-                            if (!AL.fM(rabbitHole))
+                            if (!AL.IsNullOrEmpty(rabbitHole))
                                 nextPage = rabbitHole;
                         }
                     }
-                    if (!AL.fM(nextPage) && !nextPage.StartsWith("http")) {
+                    if (!AL.IsNullOrEmpty(nextPage) && !nextPage.StartsWith("http")) {
                         if (nextPage.StartsWith("rabbithole=")) {
                             nextPage = ResolveRabbitHole(X, nextPage);
                         } else {

@@ -16,7 +16,7 @@ namespace ceo190K
             {
                 this.BuildAggregates(statement.GetColumns());
             }
-            else if (AL.fM(this.selectClause))
+            else if (AL.IsNullOrEmpty(this.selectClause))
             {
                 DetectCountMode(statement);
                 string select = this.PE(statement);
@@ -133,7 +133,7 @@ namespace ceo190K
         /// </summary>
         public void N(string value)
         {
-            if (!AL.fM(value))
+            if (!AL.IsNullOrEmpty(value))
             {
                 this.lambdaOperator = value;
             }
@@ -216,7 +216,7 @@ namespace ceo190K
         public string N()
         {
             string apply = null;
-            if (AL.fM(this.applyParts.Compute) && AL.fM(this.applyParts.Aggregate) && AL.fM(this.applyParts.GroupBy) && AL.fM(this.applyParts.Having))
+            if (AL.IsNullOrEmpty(this.applyParts.Compute) && AL.IsNullOrEmpty(this.applyParts.Aggregate) && AL.IsNullOrEmpty(this.applyParts.GroupBy) && AL.IsNullOrEmpty(this.applyParts.Having))
             {
                 apply = null;
             }
@@ -224,7 +224,7 @@ namespace ceo190K
             {
                 TextBuilder builder = new TextBuilder();
                 AppendTransformation(builder, "compute", this.applyParts.Compute);
-                if (!AL.fM(this.applyParts.Filter))
+                if (!AL.IsNullOrEmpty(this.applyParts.Filter))
                 {
                     AppendTransformation(builder, "filter", AL.EscapeUrl(this.applyParts.Filter));
                 }
@@ -246,7 +246,7 @@ namespace ceo190K
 
                 // The HAVING filter comes after the aggregation, so it can refer to aggregate
                 // aliases.
-                if (!AL.fM(this.applyParts.Having))
+                if (!AL.IsNullOrEmpty(this.applyParts.Having))
                 {
                     AppendTransformation(builder, "filter", AL.EscapeUrl(this.applyParts.Having));
                 }
@@ -592,7 +592,7 @@ namespace ceo190K
             {
             }
 
-            if (!AL.fM(functionName))
+            if (!AL.IsNullOrEmpty(functionName))
             {
                 supported = true;
             }
@@ -621,7 +621,7 @@ namespace ceo190K
         {
             if (this.dfe)
             {
-                if (!AL.fM(this.i))
+                if (!AL.IsNullOrEmpty(this.i))
                 {
                     if (ODataRequestBuilder.x(column))
                     {
@@ -668,7 +668,7 @@ namespace ceo190K
             foreach (SqlOrderSpec spec in statement.GetOrderBy())
             {
                 string path = U(spec, this.C, this.i, this.a, this.applyParts.HasNoTransformations(), this.aggregateFunctions, aliases);
-                if (!AL.fM(path))
+                if (!AL.IsNullOrEmpty(path))
                 {
                     ODataRequestBuilder.V(path + (spec.GetOrder() == SortOrder.Desc ? " desc" : ""), orderBy, (SimpleList<string>)null);
                 }
@@ -720,7 +720,7 @@ namespace ceo190K
         private string BuildExpand()
         {
             string expand = "";
-            if (!AL.fM(this.i))
+            if (!AL.IsNullOrEmpty(this.i))
             {
                 TextBuilder options = new TextBuilder();
                 if (this.dev.m.Length() > 0)
@@ -759,7 +759,7 @@ namespace ceo190K
 
             if (statement.GetCriteria() != null)
             {
-                if (this.odataVersion >= 4 && !AL.fM(this.i))
+                if (this.odataVersion >= 4 && !AL.IsNullOrEmpty(this.i))
                 {
                     this.V(this.dev.b, null, (SqlExpression)statement.GetCriteria(), true, null);
                 }
@@ -801,7 +801,7 @@ namespace ceo190K
             ODataQueryTranslator.CriteriaOutcome outcome = ODataQueryTranslator.CriteriaOutcome.eval;
             if (statement.GetCriteria() != null)
             {
-                if (this.odataVersion >= 4 && !AL.fM(this.i))
+                if (this.odataVersion >= 4 && !AL.IsNullOrEmpty(this.i))
                 {
                     this.V(this.dev.b, null, (SqlExpression)statement.GetCriteria(), true, null);
                 }
@@ -940,7 +940,7 @@ namespace ceo190K
                 {
                     this.keyLookup.KeyValues = null;
                     TypedOperand operand = this.ResolveFormulaOperand((SqlFormulaColumn)expression, aliases);
-                    if (!AL.fM(operand.C))
+                    if (!AL.IsNullOrEmpty(operand.C))
                     {
                         filter.Append(operand.C);
                     }
@@ -1109,7 +1109,7 @@ namespace ceo190K
                     result = (this.tO(criteria.GetLeft(), criteria.GetOperator(), criteria.GetRight()) ? CriteriaOutcome.handled : CriteriaOutcome.skipsql);
                 }
 
-                bool hasNavigation = !AL.fM(this.i);
+                bool hasNavigation = !AL.IsNullOrEmpty(this.i);
                 bool usesNavigation = false;
                 bool isBaseColumn = false;
                 // When dfe is set, columns that are not base columns belong to the navigation
@@ -1262,7 +1262,7 @@ namespace ceo190K
                             // Collections whose element type is not an Edm primitive or enum
                             // cannot be compared inside a lambda. Such a criterion is skipped, or
                             // rejected with an error when dfg is set.
-                            if (dataType.IndexOf("Edm.") == -1 && AL.fM(enumType))
+                            if (dataType.IndexOf("Edm.") == -1 && AL.IsNullOrEmpty(enumType))
                             {
                                 result = CriteriaOutcome.skipsql;
                                 if (this.dfg)
@@ -1453,17 +1453,17 @@ namespace ceo190K
         private string ResolveOperandType(TypedOperand left, TypedOperand right)
         {
             string dataType = left.DataType;
-            if (AL.fM(dataType))
+            if (AL.IsNullOrEmpty(dataType))
             {
                 dataType = right.DataType;
             }
 
-            if (AL.fM(dataType))
+            if (AL.IsNullOrEmpty(dataType))
             {
                 dataType = right.DataType;
             }
 
-            if (AL.fM(dataType))
+            if (AL.IsNullOrEmpty(dataType))
             {
                 if (right.D == QueryHelpers.OperandKind.NUMERIC_CONSTANT || left.D == QueryHelpers.OperandKind.NUMERIC_CONSTANT)
                 {
@@ -1571,7 +1571,7 @@ namespace ceo190K
             operand.IsCollection = AL.ParseBool(info.GetExtraInfo("other:iscollection"), operand.IsCollection);
             operand.DataType = info.GetExtraInfo("other:internaldatatype");
             string name = info.GetExtraInfo("other:internalcolumnname");
-            if (AL.fM(name))
+            if (AL.IsNullOrEmpty(name))
             {
                 name = info.GetColumnName();
             }
@@ -1636,7 +1636,7 @@ namespace ceo190K
             foreach (SqlExpression expression in expressions)
             {
                 string path = V(expression, columns, quoted, navigationPath);
-                if (!AL.fM(path))
+                if (!AL.IsNullOrEmpty(path))
                 {
                     groupBy.Append((groupBy.Length() > 0 ? "," : "")).Append(AL.EscapeUrl(path));
                 }
@@ -2254,7 +2254,7 @@ namespace ceo190K
         private static string GetColumnPath(SqlGeneralColumn column, TableColumns columns, string navigationPath)
         {
             string path = null;
-            if (AL.fM(navigationPath))
+            if (AL.IsNullOrEmpty(navigationPath))
             {
                 path = mm(column.GetColumnName(), columns);
             }
@@ -2280,7 +2280,7 @@ namespace ceo190K
         /// </summary>
         private static void AppendTransformation(TextBuilder builder, string name, string value)
         {
-            if (!AL.fM(value))
+            if (!AL.IsNullOrEmpty(value))
             {
                 builder.Append((builder.Length() > 0 ? "/" : "")).Append(name)
                     .Append("(").Append(value).Append(")");
@@ -2659,7 +2659,7 @@ namespace ceo190K
                 {
                     foreach (ColumnInfo column in columns)
                     {
-                        if (column.GetIsKey() && (AL.fM(column.GetExtraInfo("other:internalcolumnname")) || !column.GetExtraInfo("other:internalcolumnname").StartsWith("EvdeFen.")))
+                        if (column.GetIsKey() && (AL.IsNullOrEmpty(column.GetExtraInfo("other:internalcolumnname")) || !column.GetExtraInfo("other:internalcolumnname").StartsWith("EvdeFen.")))
                         {
                             this.KeyColumnCount++;
                         }
@@ -2675,7 +2675,7 @@ namespace ceo190K
             /// </summary>
             public string BuildKeyPath(string baseUrl, string entitySet, string resourcePath, string valueFormat, double version, bool formatFlag, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, bool sortKeys)
             {
-                if (AL.fM(resourcePath))
+                if (AL.IsNullOrEmpty(resourcePath))
                 {
                     resourcePath = baseUrl + (baseUrl.EndsWith("/") ? "" : "/") + entitySet;
                 }
@@ -2698,12 +2698,12 @@ namespace ceo190K
                         ColumnInfo column = (ColumnInfo)iterator.Key();
                         string dataType = column.GetExtraInfo("other:internaldatatype");
                         string name = column.GetExtraInfo("other:internalcolumnname");
-                        if (AL.fM(name))
+                        if (AL.IsNullOrEmpty(name))
                         {
                             name = column.GetColumnName();
                         }
 
-                        if (AL.fM(dataType))
+                        if (AL.IsNullOrEmpty(dataType))
                         {
                             dataType = EdmTypes.S(column.GetDataType());
                         }

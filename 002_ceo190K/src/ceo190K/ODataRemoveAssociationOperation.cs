@@ -32,19 +32,19 @@ namespace ceo190K {
 				}
 			}
 
-			check = !AL.fM(refTable);
+			check = !AL.IsNullOrEmpty(refTable);
 			if (!check) {
 				throw new OperationException("500", "Unable to remove an association on [" + navProperty + "]. Could not identify a matching EntitySet to reference the existing entity from.");
 			}
 
-			check = !AL.fM(X);
+			check = !AL.IsNullOrEmpty(X);
 			if (!check) {
 				X = w.nX("url");
 			}
 
 			refSetUrl = ODataRequestBuilder.A(X, refTable, context, dfp);
 			fromSetUrl = ODataRequestBuilder.A(X, fromTable, context, dfp);
-			check = AL.fM(refTable);
+			check = AL.IsNullOrEmpty(refTable);
 			if (!check) {
 				columns = QueryHelpers.j((IDataConnection)ddd, refTable);
 				for (int index = 0; index < columns.Length; index++) {

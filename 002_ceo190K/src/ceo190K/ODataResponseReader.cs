@@ -188,21 +188,21 @@ namespace ceo190K {
                 key = entry;
                 parentIds.Put(StringHelpers.Substring(key, 9), settings.nU(key));
             }
-            if (!AL.fM(dfv.nU("format"))) {
+            if (!AL.IsNullOrEmpty(dfv.nU("format"))) {
                 // The format is upper-cased so that the later comparisons with "JSON" and "XML"
                 // match whatever case the setting used.
                 dfx = dfv.nU("format").ToUpper();
             }
-            if (!AL.fM(dfv.nU("collectionformat"))) {
+            if (!AL.IsNullOrEmpty(dfv.nU("collectionformat"))) {
                 CollectionFormat = dfv.nU("collectionformat").ToLower();
             }
-            if (!AL.fM(dfv.nU("pushOnNavigation"))) {
+            if (!AL.IsNullOrEmpty(dfv.nU("pushOnNavigation"))) {
                 this.NavigationProperty = dfv.nU("pushOnNavigation");
             }
-            if (!AL.fM(dfv.nU("parentType"))) {
+            if (!AL.IsNullOrEmpty(dfv.nU("parentType"))) {
                 parentType = dfv.nU("parentType");
             }
-            if (!AL.fM(dfv.nU("navigationType"))) {
+            if (!AL.IsNullOrEmpty(dfv.nU("navigationType"))) {
                 navigationType = dfv.nU("navigationType");
             }
             // JSON is configured before XML. ConfigureJson may change parentType from a navigation
@@ -247,13 +247,13 @@ namespace ceo190K {
         /// when none was configured.
         /// </summary>
         public void ai(string contentType) {
-            if (!AL.fM(contentType) && contentType.ToLower().Contains("json")) {
+            if (!AL.IsNullOrEmpty(contentType) && contentType.ToLower().Contains("json")) {
                 this.dfx = "JSON";
                 if (this.CollectionFormat.Equals("")) {
                     this.CollectionFormat = "json";
                 }
             } else {
-                if (!AL.fM(contentType) && (contentType.Contains("xml") || contentType.Contains("atom"))) {
+                if (!AL.IsNullOrEmpty(contentType) && (contentType.Contains("xml") || contentType.Contains("atom"))) {
                     this.dfx = "XML";
                     if (this.CollectionFormat.Equals("")) {
                         this.CollectionFormat = "xml";
@@ -327,11 +327,11 @@ namespace ceo190K {
             if (this.pagingReader != null) {
                 this.pagingReader.u();
                 if (this.pagingReader.RowCount == 0) {
-                    if (AL.fM(this.pagingReader.NextLink)) {
+                    if (AL.IsNullOrEmpty(this.pagingReader.NextLink)) {
                         // With no next link, paging still continues with the marker "cdataoffset",
                         // but only when the reader reached the end of an object and a "top" limit
                         // was given.
-                        if (this.pagingReader.x() && !AL.fM(this.dfv.nU("top"))) {
+                        if (this.pagingReader.x() && !AL.IsNullOrEmpty(this.dfv.nU("top"))) {
                             this.dfv.Ul("meta:keeppaging", "cdataoffset");
                             this.dfv.qP();
                         }
@@ -346,7 +346,7 @@ namespace ceo190K {
             }
             if (this.xmlReader != null) {
                 this.xmlReader.Q();
-                if (this.xmlReader.B == 0 && !AL.fM(this.xmlReader.o)) {
+                if (this.xmlReader.B == 0 && !AL.IsNullOrEmpty(this.xmlReader.o)) {
                     this.dfv.Ul("meta:keeppaging", this.xmlReader.o);
                     this.dfv.qP();
                 }
@@ -431,7 +431,7 @@ namespace ceo190K {
         /// </summary>
         private void ConfigureJson(OperationContext settings) {
             string[] collections = null;
-            if (!AL.fM(settings.nU("collections"))) {
+            if (!AL.IsNullOrEmpty(settings.nU("collections"))) {
                 collections = AL.mm(settings.nU("collections"), true);
             }
             OrderedNameMap map = new OrderedNameMap();
@@ -453,24 +453,24 @@ namespace ceo190K {
                 resultsPath = "/json/d/";
             }
             string entityName = "";
-            if (!AL.fM(settings.nU("xpathentityname"))) {
+            if (!AL.IsNullOrEmpty(settings.nU("xpathentityname"))) {
                 entityName = settings.nU("xpathentityname");
             }
             int subRepeatCount = dfv.ni("subrepeatXPaths");
             for (int index = 0; index < subRepeatCount; index++) {
                 subPaths.Add(dfv.Un("subrepeatXPaths", index));
             }
-            if (!AL.fM(this.NavigationProperty)) {
+            if (!AL.IsNullOrEmpty(this.NavigationProperty)) {
                 if (this.pagingReader == null) {
                     this.pagingReader = new ODataJsonReader(settings);
                 }
                 this.pagingReader.f(Vm.ahk);
-                this.pagingReader.Y(!AL.fM(CollectionFormat) ? CollectionFormat : "json");
+                this.pagingReader.Y(!AL.IsNullOrEmpty(CollectionFormat) ? CollectionFormat : "json");
                 this.pagingReader.L(false);
                 this.pagingReader.B((IRowReaderOwner)this);
                 // This branch runs only when NavigationProperty is set, and this check needs it
                 // unset, so the inner branch is never taken as written.
-                if (AL.fM(this.NavigationProperty)) {
+                if (AL.IsNullOrEmpty(this.NavigationProperty)) {
                     if (this.parentType.Equals("EntitySet")) {
                         repeatPaths.Add(StringHelpers.Substring(resultsPath, 0, resultsPath.Length - 1));
                         repeatPaths.Add("/json/value" + entityName);
@@ -617,13 +617,13 @@ namespace ceo190K {
         /// </summary>
         private void ConfigureXml(OperationContext settings) {
             this.xmlReader = new ResponseXmlRowReader(settings);
-            this.xmlReader.T(!AL.fM(CollectionFormat) ? CollectionFormat : "xml");
+            this.xmlReader.T(!AL.IsNullOrEmpty(CollectionFormat) ? CollectionFormat : "xml");
             this.xmlReader.A(true);
             this.xmlReader.K(false);
             this.xmlReader.Z(this);
             this.xmlReader.I(false);
             string[] collections = null;
-            if (!AL.fM(settings.nU("collections"))) {
+            if (!AL.IsNullOrEmpty(settings.nU("collections"))) {
                 collections = AL.mm(settings.nU("collections"), true);
             }
             OrderedNameMap map = new OrderedNameMap();
@@ -633,13 +633,13 @@ namespace ceo190K {
             // Feed-level links are captured as link_rel and link_href columns.
             map.Put("/feed/link@rel", "link_rel");
             map.Put("/feed/link@href", "link_href");
-            if (!AL.fM(settings.nU("repeatpath"))) {
+            if (!AL.IsNullOrEmpty(settings.nU("repeatpath"))) {
                 repeatPaths.Add(settings.nU("repeatpath"));
             } else {
                 // Navigation children are read from inline feeds or entries nested under a link
                 // element of the parent entry. A collection navigation nests a feed, a single
                 // navigation nests an entry.
-                if (!AL.fM(this.NavigationProperty)) {
+                if (!AL.IsNullOrEmpty(this.NavigationProperty)) {
                     if (this.parentType.Equals("EntitySet")) {
                         if (this.navigationType.Equals("Collection")) {
                             subPaths.Add("/feed/entry/link/inline/feed/entry");
@@ -794,7 +794,7 @@ namespace ceo190K {
             string text = message;
             if (language.Equals(MessageLanguage.asi)) {
                 string translated = this.translations.Get(message);
-                if (!AL.fM(translated)) {
+                if (!AL.IsNullOrEmpty(translated)) {
                     text = translated;
                 }
             }

@@ -35,19 +35,19 @@ namespace ceo190K {
                     dfv = options;
                     
                     //Use Custom Date Format if Specified
-                    if (!AL.fM(dfv.nU("DateTimeFormat"))) {
+                    if (!AL.IsNullOrEmpty(dfv.nU("DateTimeFormat"))) {
                         dfy = dfv.nU("DateTimeFormat");
                     }
-                    if (!AL.fM(dfv.nU("DateFormat"))) {
+                    if (!AL.IsNullOrEmpty(dfv.nU("DateFormat"))) {
                         e = dfv.nU("DateFormat");
                     }
-                    if (!AL.fM(dfv.nU("DateTimeOffsetFormat"))) {
+                    if (!AL.IsNullOrEmpty(dfv.nU("DateTimeOffsetFormat"))) {
                         dfz = dfv.nU("DateTimeOffsetFormat");
                     }
-                    if (!AL.fM(dfv.nU("ConvertToTimezone"))) {
+                    if (!AL.IsNullOrEmpty(dfv.nU("ConvertToTimezone"))) {
                         P = dfv.nU("ConvertToTimezone");
                     }
-                    if (!AL.fM(dfv.nU("useidurl"))) {
+                    if (!AL.IsNullOrEmpty(dfv.nU("useidurl"))) {
                         dgc = AL.ParseBool(dfv.nU("useidurl"), dgc);
                     }
                 }
@@ -56,7 +56,7 @@ namespace ceo190K {
 
                     HttpRequestSettings request = new HttpRequestSettings(dfv.qa());
 
-                    if(AL.fM(method)) {
+                    if(AL.IsNullOrEmpty(method)) {
                         method = "GET";
                     }else{
                         method = method.ToUpper();
@@ -65,7 +65,7 @@ namespace ceo190K {
                     string count = dfv.nU("count");
 
                     if(mode.Equals("search") || mode.Equals("id") || mode.Equals("entityhref")) {
-                        if(!AL.fM(J)) {
+                        if(!AL.IsNullOrEmpty(J)) {
                             url = T(J,mode);
                         }else{
                             url = T(url,mode);
@@ -75,7 +75,7 @@ namespace ceo190K {
                     }
 
                     ODataResponseReader reader = new ODataResponseReader(dfv);
-                    if(AL.fM(J) && !AL.fM(dfv.nU("baseurl"))) {
+                    if(AL.IsNullOrEmpty(J) && !AL.IsNullOrEmpty(dfv.nU("baseurl"))) {
                         J = dfv.nU("baseurl");
                     }
                     if(!J.EndsWith("/")) {
@@ -88,13 +88,13 @@ namespace ceo190K {
                     if("Singleton".Equals(dfv.nU("kind"))) {
                         reader.Y = true;
                     }
-                    if(!AL.fM(dfv.nU("collectionformat"))) {
+                    if(!AL.IsNullOrEmpty(dfv.nU("collectionformat"))) {
                         reader.dgq = dfv.nU("collectionformat").ToLower();
                     }
-                    if(!AL.fM(dfv.nU("pushOnNavigation"))) {
+                    if(!AL.IsNullOrEmpty(dfv.nU("pushOnNavigation"))) {
                         reader.f = dfv.nU("pushOnNavigation");
                     }
-                    if(AL.fM(count) || !count.ToLower().Equals("countonly")) {
+                    if(AL.IsNullOrEmpty(count) || !count.ToLower().Equals("countonly")) {
                         AddAcceptHeader(request);
                     }
 
@@ -103,7 +103,7 @@ namespace ceo190K {
                     url = AL.Oy(url,"&apos;","'");
 
                     string postData = dfv.nU("postdata");
-                    if(AL.fM(postData)) {
+                    if(AL.IsNullOrEmpty(postData)) {
                         postData = "";
                     }
 
@@ -120,7 +120,7 @@ namespace ceo190K {
                     }
                     byte[] body = response.g;
 
-                    if(!AL.fM(count) && count.ToLower().Equals("countonly")) {
+                    if(!AL.IsNullOrEmpty(count) && count.ToLower().Equals("countonly")) {
                         int offset = 0;
                         if(response.g.Length >= 3) {
                             if(body [ 0 ] == utf8Bom [ 0 ] && body [ 1 ] == utf8Bom [ 1 ] && body [ 2 ] == utf8Bom [ 2 ] ) {
@@ -147,14 +147,14 @@ namespace ceo190K {
                     parser.yG(dfx);
                     parser.Y(option);
 
-                    if(!AL.fM(dfv.nU("_metadatafile"))) {
+                    if(!AL.IsNullOrEmpty(dfv.nU("_metadatafile"))) {
                         parser.ac(dfv.nU("_metadatafile"));
                         parser.gM();
                     }else{
                         string url = "";
-                        if(!AL.fM(dfv.nU("_odataserviceurl"))) {
+                        if(!AL.IsNullOrEmpty(dfv.nU("_odataserviceurl"))) {
                             url = T(dfv.nU("_odataserviceurl"),"metadata");
-                        }else if(!AL.fM(J)) {
+                        }else if(!AL.IsNullOrEmpty(J)) {
                             url = T(J,"metadata");
                         }else{
                             url = T(dfv.nU("url"),"metadata");
@@ -182,15 +182,15 @@ namespace ceo190K {
                     HttpRequestSettings request = new HttpRequestSettings(dfv.qa());
 
                     string serviceUrl = "";
-                    if(!AL.fM(dfv.nU("_odataserviceurl"))) {
+                    if(!AL.IsNullOrEmpty(dfv.nU("_odataserviceurl"))) {
                         serviceUrl = dfv.nU("_odataserviceurl");
-                    }else if(!AL.fM(J)) {
+                    }else if(!AL.IsNullOrEmpty(J)) {
                         serviceUrl = ValidateUrl(J);
                     }else{
                         serviceUrl = ValidateUrl(dfv.nU("url"));
                     }
 
-                    if(AL.fM(J)) {
+                    if(AL.IsNullOrEmpty(J)) {
                         J = serviceUrl;
                     }
 
@@ -212,7 +212,7 @@ namespace ceo190K {
                         parser.J = parser.J + "/";
                     }
 
-                    if(!AL.fM(dfv.nU("customurlparams"))) {
+                    if(!AL.IsNullOrEmpty(dfv.nU("customurlparams"))) {
                         serviceUrl = serviceUrl + "?" + dfv.nU("customurlparams");
                     }
                     SendRequest(serviceUrl,"",request,parser,"GET",false,"");
@@ -247,13 +247,13 @@ namespace ceo190K {
                     if(dfx.Equals("")) {
                         dfx = "XML";
                     }
-                    if(AL.fM(method)) {
+                    if(AL.IsNullOrEmpty(method)) {
                         method = "POST";
                     }else{
                         method = method.ToUpper();
                     }
                     string url = "";
-                    if(!AL.fM(J)) {
+                    if(!AL.IsNullOrEmpty(J)) {
                         url = T(J,"insert");
                     }else{
                         url = T(dfv.nU("url"),"insert");
@@ -277,7 +277,7 @@ namespace ceo190K {
                         request.xi("application/json");
                     }
 
-                    if(AL.fM(postData)) {
+                    if(AL.IsNullOrEmpty(postData)) {
                         if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
                             postData = ODataLiterals.Y("",link,"",dfv.nU("schemanamespace") , dfv.nU("entityname") , this.u, dga, e, dfy, dfz, this.P, "insert");
                         }else{
@@ -287,7 +287,7 @@ namespace ceo190K {
 
                     ODataResponseReader reader = new ODataResponseReader(dfv);
                     reader.dgp = true;
-                    if(!AL.fM(dfv.nU("collectionformat"))) {
+                    if(!AL.IsNullOrEmpty(dfv.nU("collectionformat"))) {
                         reader.dgq = dfv.nU("collectionformat").ToLower();
                     }
                     
@@ -320,7 +320,7 @@ namespace ceo190K {
                         dfx = "XML";
                     }
 
-                    if(AL.fM(method)) {
+                    if(AL.IsNullOrEmpty(method)) {
                         if(dga >= 3) {
                             method = "PATCH";
                         }else{
@@ -331,13 +331,13 @@ namespace ceo190K {
                     }
 
                     string url = "";
-                    if(!AL.fM(dfv.nU("id"))) {
+                    if(!AL.IsNullOrEmpty(dfv.nU("id"))) {
                         url = ValidateUrl(dfv.nU("id"));
                     }else{
                         throw new WrappedOperationException("You must specify the id in order to perform an update operation.");
                     }
 
-                    if(!AL.fM(dfv.nU("customurlparams"))) {
+                    if(!AL.IsNullOrEmpty(dfv.nU("customurlparams"))) {
                         url = url + "?" + dfv.nU("customurlparams");
                     }
                     this.AddRequestDigest(request,url);
@@ -352,11 +352,11 @@ namespace ceo190K {
                     }
 
                     bool useEtags = true;
-                    if(!AL.fM(dfv.nU("useetags"))) {
+                    if(!AL.IsNullOrEmpty(dfv.nU("useetags"))) {
                         useEtags = YesNoSetting.E(dfv.nU("useetags"));
                     }
                     if(useEtags) {
-                        if(!AL.fM(dfv.nU("etag"))) {
+                        if(!AL.IsNullOrEmpty(dfv.nU("etag"))) {
                             request.A("If-Match",dfv.nU("etag"));
                         }else{
                             request.A("If-Match","*");
@@ -377,7 +377,7 @@ namespace ceo190K {
                     }else{
                         request.xi("application/json");
                     }
-                    if(AL.fM(postData)) {
+                    if(AL.IsNullOrEmpty(postData)) {
                         if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
                             postData = ODataLiterals.Y(url,link,"",dfv.nU("schemanamespace") , dfv.nU("entityname") , this.u, dga, e, dfy, dfz, this.P, "update");
                         }else{
@@ -400,18 +400,18 @@ namespace ceo190K {
                     HttpRequestSettings request = new HttpRequestSettings(dfv.qa());
 
                     string url = "";
-                    if(AL.fM(method)) {
+                    if(AL.IsNullOrEmpty(method)) {
                         method = "DELETE";
                     }else{
                         method = method.ToUpper();
                     }
-                    if(!AL.fM(dfv.nU("id"))) {
+                    if(!AL.IsNullOrEmpty(dfv.nU("id"))) {
                         url = ValidateUrl(dfv.nU("id"));
                     }else{
                         throw new WrappedOperationException("You must specify the id in order to perform a delete operation.");
                     }
 
-                    if(!AL.fM(dfv.nU("customurlparams"))) {
+                    if(!AL.IsNullOrEmpty(dfv.nU("customurlparams"))) {
                         url = url + "?" + dfv.nU("customurlparams");
                     }
 
@@ -420,11 +420,11 @@ namespace ceo190K {
                     AddVersionHeaders(request);
 
                     bool useEtags = true;
-                    if(!AL.fM(dfv.nU("useetags"))) {
+                    if(!AL.IsNullOrEmpty(dfv.nU("useetags"))) {
                         useEtags = YesNoSetting.E(dfv.nU("useetags"));
                     }
                     if(useEtags) {
-                        if(!AL.fM(dfv.nU("etag"))) {
+                        if(!AL.IsNullOrEmpty(dfv.nU("etag"))) {
                             request.A("If-Match",dfv.nU("etag"));
                         }else{
                             request.A("If-Match","*");
@@ -444,18 +444,18 @@ namespace ceo190K {
                     HttpRequestSettings request = new HttpRequestSettings(dfv.qa());
 
                     string url = "";
-                    if(!AL.fM(J)) {
+                    if(!AL.IsNullOrEmpty(J)) {
                         url = J + (J.EndsWith("/") ? "" : "/") + "$batch";
                     }else{
                         url = dfv.nU("url") + (dfv.nU("url").EndsWith("/") ? "" : "/") + "$batch";
                     }
 
-                    if(!AL.fM(dfv.nU("customurlparams"))) {
+                    if(!AL.IsNullOrEmpty(dfv.nU("customurlparams"))) {
                         url = url + "?" + dfv.nU("customurlparams");
                     }
 
                     bool continueOnError = false;
-                    if(!AL.fM(dfv.nU("continueonerror"))) {
+                    if(!AL.IsNullOrEmpty(dfv.nU("continueonerror"))) {
                         continueOnError = AL.ParseBool(dfv.nU("continueonerror"),false);
                     }
 
@@ -503,12 +503,12 @@ namespace ceo190K {
                         string content = (string)contents.Get(index);
                         string error = ResponseErrors.l(content,format,"","", AL.Qb(ODataErrorPaths.r), AL.Qb(ODataErrorPaths.g), null);
 
-                        if(!AL.fM(error) && continueOnError) {
+                        if(!AL.IsNullOrEmpty(error) && continueOnError) {
                             dfv.Ul("error_message",error);
                             dfv.qP();
-                        } else if (!AL.fM(error)) {
+                        } else if (!AL.IsNullOrEmpty(error)) {
                             throw new WrappedOperationException(error);
-                        } else if (AL.fM(content) || content.Equals("\r\n")) {
+                        } else if (AL.IsNullOrEmpty(content) || content.Equals("\r\n")) {
                             dfv.Ul("success", "true");
                             dfv.qP();
                         } else {
@@ -530,7 +530,7 @@ namespace ceo190K {
                     url = AL.Oy(url,"&apos;","'");
 
                     string postData = dfv.nU("postdata");
-                    if(AL.fM(postData)) {
+                    if(AL.IsNullOrEmpty(postData)) {
                         postData = "";
                     }
 
@@ -603,7 +603,7 @@ namespace ceo190K {
                     }
 
                     string method = "POST";
-                    if(!AL.fM(dfv.nU("method"))) {
+                    if(!AL.IsNullOrEmpty(dfv.nU("method"))) {
                         method = dfv.nU("method");
                     }
 
@@ -635,7 +635,7 @@ namespace ceo190K {
                     }
                     string linksUrl = url + "$links/" + target;
                     if(dga >= 4) {
-                        linksUrl = url + dfv.nU("destinationentityset") + "/$ref" + (AL.fM(target)?"":"?$id=" + target);
+                        linksUrl = url + dfv.nU("destinationentityset") + "/$ref" + (AL.IsNullOrEmpty(target)?"":"?$id=" + target);
                     }
                     request.lM(linksUrl);
                     SendRequest(linksUrl,"",request,null,"DELETE",false,"");
@@ -656,22 +656,22 @@ namespace ceo190K {
 
                     if(mode.Equals("metadata")) {
                         result = url + "$metadata";
-                        if(!AL.fM(dfv.nU("customurlparams"))) {
+                        if(!AL.IsNullOrEmpty(dfv.nU("customurlparams"))) {
                             result = result + "?" + dfv.nU("customurlparams");
                         }
                     }else if(mode.Equals("insert")) {
                         result = url + AL.EscapeUrl(dfv.nU("entityset"));
-                        if(!AL.fM(dfv.nU("customurlparams"))) {
+                        if(!AL.IsNullOrEmpty(dfv.nU("customurlparams"))) {
                             result = result + "?" + dfv.nU("customurlparams");
                         }
                     }else if(mode.Equals("search") || mode.Equals("id") || mode.Equals("entityhref")) {
-                        if(!AL.fM(dfv.nU("directurl"))) {
+                        if(!AL.IsNullOrEmpty(dfv.nU("directurl"))) {
                             return ValidateUrl(dfv.nU("directurl"));
                         }
                         string query = "";
                         string expand = "";
 
-                        if(!AL.fM(dfv.nU("expand"))) {
+                        if(!AL.IsNullOrEmpty(dfv.nU("expand"))) {
                             expand = dfv.nU("expand");
                             if(expand.StartsWith("Inline")) {
                                 expand = StringHelpers.Substring(expand,6,expand.Length);
@@ -687,53 +687,53 @@ namespace ceo190K {
                             if(mode.Equals("entityhref")) {
                                 query = url;
                             }else{
-                                if(AL.fM(dfv.nU("entityset"))) {
+                                if(AL.IsNullOrEmpty(dfv.nU("entityset"))) {
                                     throw new WrappedOperationException("Either specify a directurl, or enter the entityset and url to the Odata services file.");
                                 }
                                 query = url + AL.EscapeUrl(dfv.nU("entityset"));
                             }
-                            if(!AL.fM(count) && count.ToLower().Equals("countonly")) {
+                            if(!AL.IsNullOrEmpty(count) && count.ToLower().Equals("countonly")) {
                                 query = query + "/$count?";
                             }else{
                                 query = query + "?";
                             }
-                            if(!AL.fM(count) && count.ToLower().Equals("inlinecount")) {
+                            if(!AL.IsNullOrEmpty(count) && count.ToLower().Equals("inlinecount")) {
                                 if(dga >= 4) {
                                     query = query + "$count=true&";
                                 }else{
                                     query = query + "$inlinecount=allpages&";
                                 }
                             }
-                            if(!AL.fM(dfv.nU("apply"))) {
+                            if(!AL.IsNullOrEmpty(dfv.nU("apply"))) {
                                 query = query + "$apply=" + dfv.nU("apply") + "&";
                             }
-                            if(!AL.fM(dfv.nU("select"))) {
+                            if(!AL.IsNullOrEmpty(dfv.nU("select"))) {
                                 if(dfv.nU("select").Length < AL.ParseInt(dfv.nU("maxselectlength"),1000)) {
                                     query = query + "$select=" + AL.EscapeUrl(AL.Oy(dfv.nU("select")," ","")) + "&";
                                 }
                             }
-                            if(!AL.fM(dfv.nU("filter"))) {
+                            if(!AL.IsNullOrEmpty(dfv.nU("filter"))) {
                                 query = query + "$filter=" + AL.EscapeUrl(dfv.nU("filter")) + "&";
                             }
 
-                            if(!AL.fM(dfv.nU("orderby")) && !count.ToLower().Equals("countonly")) {
+                            if(!AL.IsNullOrEmpty(dfv.nU("orderby")) && !count.ToLower().Equals("countonly")) {
                                 query = query + "$orderby=" + AL.EscapeUrl(dfv.nU("orderby")) + "&";
                             }
 
-                            if(!AL.fM(dfv.nU("skip")) && !count.ToLower().Equals("countonly")) {
+                            if(!AL.IsNullOrEmpty(dfv.nU("skip")) && !count.ToLower().Equals("countonly")) {
                                 query = query + "$skip=" + AL.EscapeUrl(AL.Oy(dfv.nU("skip")," ","")) + "&";
                             }
 
-                            if(!AL.fM(dfv.nU("top")) && !count.ToLower().Equals("countonly")) {
+                            if(!AL.IsNullOrEmpty(dfv.nU("top")) && !count.ToLower().Equals("countonly")) {
                                 query = query + "$top=" + AL.EscapeUrl(AL.Oy(dfv.nU("top")," ","")) + "&";
                             }
                         }
 
-                        if(!AL.fM(expand) && !count.ToLower().Equals("countonly")) {
+                        if(!AL.IsNullOrEmpty(expand) && !count.ToLower().Equals("countonly")) {
                             query = query + "$expand=" + AL.EscapeUrl(expand) + "&";
                         }
 
-                        if(!AL.fM(dfv.nU("customqueryoptions"))) {
+                        if(!AL.IsNullOrEmpty(dfv.nU("customqueryoptions"))) {
                             string options = dfv.nU("customqueryoptions");
                             if(options.StartsWith("&")) {
                                 options = StringHelpers.Substring(options,1,options.Length - 1);
@@ -741,11 +741,11 @@ namespace ceo190K {
                             query = query + options;
                         }
 
-                        if(!AL.fM(dfv.nU("customurlparams"))) {
+                        if(!AL.IsNullOrEmpty(dfv.nU("customurlparams"))) {
                             query = query + dfv.nU("customurlparams");
                         }
 
-                        if(!AL.fM(dfv.nU("skiptoken"))) {
+                        if(!AL.IsNullOrEmpty(dfv.nU("skiptoken"))) {
                             query = query + dfv.nU("skiptoken");
                         }
 
@@ -780,7 +780,7 @@ namespace ceo190K {
                     HttpExchange http = null;
                     ResponseStreamHandler handler = null;
                     try {
-                        if(!AL.fM(dfv.nU("token")) || !AL.fM(dfv.nU("oauthaccesstoken"))) {
+                        if(!AL.IsNullOrEmpty(dfv.nU("token")) || !AL.IsNullOrEmpty(dfv.nU("oauthaccesstoken"))) {
                             OperationItem settings = dfv.qJ();
                             AL.OW(dfv.qa(),settings,false);
                             OAuthSigner.I(settings);
@@ -811,7 +811,7 @@ namespace ceo190K {
                         }
 
                         string count = dfv.nU("count");
-                        if(!AL.fM(count) && count.ToLower().Equals("countonly")) {
+                        if(!AL.IsNullOrEmpty(count) && count.ToLower().Equals("countonly")) {
                             HttpRequestRunner client = new HttpRequestRunner();
                             result.g = client.T(http,method);
                         }else if(readText) {
@@ -826,7 +826,7 @@ namespace ceo190K {
                         }
                         for(int index = 0; index < dfv.ni("keynotfoundmessage"); index++) {
                             string message = dfv.Un("keynotfoundmessage",index);
-                            if(!AL.fM(message) && AL.j(AL.QK(ex),message,true)) {
+                            if(!AL.IsNullOrEmpty(message) && AL.j(AL.QK(ex),message,true)) {
                                 throw new EntityNotFoundException(AL.QK(ex));
                             }
                         }
@@ -849,13 +849,13 @@ namespace ceo190K {
                     return result;
                 }
                 private void SetCharset(string charset) {
-                    if(!AL.fM(charset)) {
+                    if(!AL.IsNullOrEmpty(charset)) {
                         dfw = charset;
                     }
                 }
                 private string GetLink(OperationContext options) {
                     string link;
-                    if(!AL.fM(options.nU("link"))) {
+                    if(!AL.IsNullOrEmpty(options.nU("link"))) {
                         link = options.nU("link");
                     }else{
                         link = "";
@@ -975,7 +975,7 @@ namespace ceo190K {
                     return result;
                 }
                 public void yf(string version) {
-                    if(!AL.fM(version)) {
+                    if(!AL.IsNullOrEmpty(version)) {
                         if(version.IndexOf(';') > 0) {
                             version = StringHelpers.Substring(version,0,version.IndexOf(';'));
                         }
@@ -995,7 +995,7 @@ namespace ceo190K {
                     }
                 }
                 protected internal void D(int level, string message) {
-                    if(!AL.fM(dfv.nU("logfile")) && !AL.fM(dfv.nU("verbosity")) && AL.ParseInt(dfv.nU("verbosity"),1) >= level) {
+                    if(!AL.IsNullOrEmpty(dfv.nU("logfile")) && !AL.IsNullOrEmpty(dfv.nU("verbosity")) && AL.ParseInt(dfv.nU("verbosity"),1) >= level) {
                         LogFile.I(dfv.nU("logfile")).u(AL.ParseInt(dfv.nU("verbosity"),1),message);
                     }
                 }

@@ -8,7 +8,7 @@ namespace ceo190K {
 			bool allowResourceUrl = ddd.eP("AllowResourceUrl", false);
 			w.yh("allowresourceurl", allowResourceUrl.ToString());
 			w.yh("addHeadersToOutput", "true");
-			bool check = !ddl || !AL.fM(ddd.GetConnectionProperty("_sapcsrftoken"));
+			bool check = !ddl || !AL.IsNullOrEmpty(ddd.GetConnectionProperty("_sapcsrftoken"));
 			if (!check) {
 				w.yq("header:name", "X-CSRF-Token");
 				w.yq("header:value", "Fetch");

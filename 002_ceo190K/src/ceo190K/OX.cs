@@ -74,7 +74,7 @@ OperationItem target = request.o.qa();
 ((PublishedItem)target).L(true);
 AL.OW(parameters, target, false);
 ((PublishedItem)target).L(false);
-bool isSimple = AL.fM(operation.h); if (!isSimple) {
+bool isSimple = AL.IsNullOrEmpty(operation.h); if (!isSimple) {
 IFL loader = new IFL(null);
 Ird reader = ((IKN)request.o).C();
 loader.H(operation.e, operation.R, operation.h, null, null);

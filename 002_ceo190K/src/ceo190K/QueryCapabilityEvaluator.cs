@@ -59,7 +59,7 @@ namespace ceo190K {
 					try {
 						tableInfo = QueryHelpers.p(U, null, null, p.GetName(), true, false);
 						kind = tableInfo.GetExtraInfo("other:TableKind");
-						check = AL.fM(kind) || !kind.Equals("navigation_set");
+						check = AL.IsNullOrEmpty(kind) || !kind.Equals("navigation_set");
 						if (!check) {
 							supported = false;
 						}
@@ -108,7 +108,7 @@ namespace ceo190K {
 
 				try {
 					orderBy = ODataQueryTranslator.U(orderSpec, a, "", tableKind, m, functionNames, columnAliases);
-					check = !AL.fM(orderBy);
+					check = !AL.IsNullOrEmpty(orderBy);
 					if (!check) {
 						supported = false;
 					}

@@ -81,7 +81,7 @@ namespace ceo190K {
       // value, the input value is returned unchanged.
       if (name.Equals(MessageLanguage.asi)) {
         string mapped = valueMap.Get(value);
-        if(!AL.fM(mapped)) {
+        if(!AL.IsNullOrEmpty(mapped)) {
           result = mapped;
         }
       }
@@ -228,7 +228,7 @@ namespace ceo190K {
       reader = a;
       parser = e;
       parser.S(this);
-      if (!AL.fM(f)) {
+      if (!AL.IsNullOrEmpty(f)) {
         requiredHeader = StringHelpers.Substring(f, 0, f.IndexOf(':'));
         requiredValue = StringHelpers.Substring(f, f.IndexOf(':') + 1).Trim();
         headerMatched = false;
@@ -299,7 +299,7 @@ namespace ceo190K {
       }
       // The name is compared case-sensitively and the value exactly. Content-Type is lowercased
       // above, so a required Content-Type value must be given in lower case to match.
-      if (!AL.fM(requiredHeader)) {
+      if (!AL.IsNullOrEmpty(requiredHeader)) {
         if (name.Equals(requiredHeader)) {
           if (requiredValue.Equals(value)) {
             headerMatched = true;

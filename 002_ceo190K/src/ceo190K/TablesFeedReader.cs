@@ -79,13 +79,13 @@ namespace ceo190K {
 		public void ai(string contentType) {
 			// A content type containing "json" in any case wins over "xml" or "atom"; anything
 			// else is kept verbatim, and te() then records an error.
-			bool p = AL.fM(contentType) || !contentType.ToLower().Contains("json");
+			bool p = AL.IsNullOrEmpty(contentType) || !contentType.ToLower().Contains("json");
 			if (!p) {
 				dfx = "JSON";
 			} else {
 				// Unlike the json test, this check is case sensitive, so "XML" alone is kept as
 				// the raw type.
-				p = AL.fM(contentType) || !contentType.Contains("xml") && !contentType.Contains("atom");
+				p = AL.IsNullOrEmpty(contentType) || !contentType.Contains("xml") && !contentType.Contains("atom");
 				if (!p) {
 					dfx = "XML";
 				} else {
@@ -338,7 +338,7 @@ namespace ceo190K {
 		/// <param name="contentType"></param>
 		public void Y(string url, string contentType) {
 			// Content type decides the format here, with xml the default for anything not json.
-			if (!AL.fM(contentType) && contentType.ToLower().Contains("json")) {
+			if (!AL.IsNullOrEmpty(contentType) && contentType.ToLower().Contains("json")) {
 				dfx = "JSON";
 			} else {
 				dfx = "XML";
@@ -561,7 +561,7 @@ namespace ceo190K {
 					// The title belongs to the entity added last in U(); its text also becomes the
 					// name when no name attribute was given.
 					FeedTableEntry component = entities.W();
-					p = !AL.fM(component.G);
+					p = !AL.IsNullOrEmpty(component.G);
 					if (!p) {
 						component.G = this.textBuffer;
 					}

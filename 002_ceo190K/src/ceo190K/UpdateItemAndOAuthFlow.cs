@@ -114,7 +114,7 @@ namespace ceo190K {
                     // faultcode and faultstring. This happens only when a response was actually
                     // received and it contains "<s:Fault>". Every failure then leaves wrapped in
                     // WrappedOperationException.
-                    if (!AL.fM(response) && response.IndexOf("<s:Fault>") > -1) {
+                    if (!AL.IsNullOrEmpty(response) && response.IndexOf("<s:Fault>") > -1) {
                         xpaths.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
                         xpaths.Put("/Envelope/Body/Fault/faultstring", "MessageText");
                         outputs.o("");
@@ -162,7 +162,7 @@ namespace ceo190K {
                 var isDelete = false;
                 // An empty value becomes a DeleteItemField. Deletes carry only the field URI and
                 // never a value element.
-                if (AL.fM(fieldValue)) {
+                if (AL.IsNullOrEmpty(fieldValue)) {
                     changePath = "t:DeleteItemField[" + i + "]";
                     isDelete = true;
                 }
@@ -171,7 +171,7 @@ namespace ceo190K {
                 // field name found inside that text, including an empty name, produces no change
                 // element at all.
                 if ("Recurrence_Type,Recurrence_Duration".IndexOf(fieldName) < 0) {
-                    if (AL.fM(fieldIndex)) {
+                    if (AL.IsNullOrEmpty(fieldIndex)) {
                         path = changePath + "/t:FieldURI@FieldURI";
                         map.Put(path, fieldUri);
                         setFields.Add(path);
@@ -194,7 +194,7 @@ namespace ceo190K {
                             path = path + "/" + fieldName;
                         }
 
-                        if (!AL.fM(fieldXPath)) {
+                        if (!AL.IsNullOrEmpty(fieldXPath)) {
                             // An explicit XPath replaces the default item-element path entirely.
                             path = changePath + "/" + u(elementName, fieldXPath, fieldIndex);
                         }
@@ -264,8 +264,8 @@ namespace ceo190K {
                             path = AddPrefix("t", elementName, path);
                             map.Put(path, fieldValue);
                             setFields.Add(path);
-                            if (!AL.fM(fieldIndex)) {
-                                if (!AL.fM(keyPath)) {
+                            if (!AL.IsNullOrEmpty(fieldIndex)) {
+                                if (!AL.IsNullOrEmpty(keyPath)) {
                                     // The Key attribute goes on the element that held "{key}", or
                                     // otherwise on the value element itself.
                                     map.Put(keyPath + "@Key", fieldIndex);
@@ -319,7 +319,7 @@ namespace ceo190K {
         private string BuildUpdateAttributes(string folderName) {
             var attributes = "ConflictResolution=\"AlwaysOverwrite\"";
             string disposition = " MessageDisposition=\"SaveOnly\"";
-            string invitations = (AL.fM(O.nU("sendmeetinginvitations")) ? " SendMeetingInvitationsOrCancellations=\"SendToNone\"" : (" SendMeetingInvitationsOrCancellations=\"" + O.nU("sendmeetinginvitations") + "\""));
+            string invitations = (AL.IsNullOrEmpty(O.nU("sendmeetinginvitations")) ? " SendMeetingInvitationsOrCancellations=\"SendToNone\"" : (" SendMeetingInvitationsOrCancellations=\"" + O.nU("sendmeetinginvitations") + "\""));
             if (AL.EqualsIgnoreCase(folderName, "calendar") || folderName.ToLower().Contains("attendees")) {
                 attributes += invitations;
             } else if (!AL.EqualsIgnoreCase(folderName, "contacts") && !AL.EqualsIgnoreCase(folderName, "tasks")) {
@@ -574,37 +574,37 @@ namespace ceo190K {
         protected internal virtual void Fn(OperationContext inputs, OperationItem outputs)
         {
             IDataConnection connection = (IDataConnection)inputs.nn("connection");
-            if (!AL.fM(connection.GetConnectionProperty("OAuthVersion")))
+            if (!AL.IsNullOrEmpty(connection.GetConnectionProperty("OAuthVersion")))
             {
                 O = connection.GetConnectionProperty("OAuthVersion");
             }
 
-            if (!AL.fM(connection.GetConnectionProperty("OAuthAuthorizationUrl")))
+            if (!AL.IsNullOrEmpty(connection.GetConnectionProperty("OAuthAuthorizationUrl")))
             {
                 Y = connection.GetConnectionProperty("OAuthAuthorizationUrl");
             }
 
-            if (!AL.fM(connection.GetConnectionProperty("OAuthAccessTokenUrl")))
+            if (!AL.IsNullOrEmpty(connection.GetConnectionProperty("OAuthAccessTokenUrl")))
             {
                 m = connection.GetConnectionProperty("OAuthAccessTokenUrl");
             }
 
-            if (!AL.fM(connection.GetConnectionProperty("OAuthRequestTokenUrl")))
+            if (!AL.IsNullOrEmpty(connection.GetConnectionProperty("OAuthRequestTokenUrl")))
             {
                 t = connection.GetConnectionProperty("OAuthRequestTokenUrl");
             }
 
-            if (!AL.fM(connection.GetConnectionProperty("OAuthRefreshTokenURL")))
+            if (!AL.IsNullOrEmpty(connection.GetConnectionProperty("OAuthRefreshTokenURL")))
             {
                 X = connection.GetConnectionProperty("OAuthRefreshTokenURL");
             }
 
-            if (!AL.fM(connection.GetConnectionProperty("OAuthGrantType")))
+            if (!AL.IsNullOrEmpty(connection.GetConnectionProperty("OAuthGrantType")))
             {
                 F = connection.GetConnectionProperty("OAuthGrantType");
             }
 
-            if (!AL.fM(connection.GetConnectionProperty("CallbackUrl")))
+            if (!AL.IsNullOrEmpty(connection.GetConnectionProperty("CallbackUrl")))
             {
                 Q = connection.GetConnectionProperty("CallbackUrl");
             }
@@ -633,36 +633,36 @@ namespace ceo190K {
         {
             Fn(inputs, outputs);
             Fl(inputs, outputs);
-            if (!AL.fM(inputs.nU("granttype")))
+            if (!AL.IsNullOrEmpty(inputs.nU("granttype")))
             {
                 F = inputs.nU("granttype");
             }
 
             outputs.yh("granttype", F);
             // OAuth 1.0 additionally needs a request token URL.
-            if (!AL.fM(O) && O.Equals("1.0") && AL.fM(t))
+            if (!AL.IsNullOrEmpty(O) && O.Equals("1.0") && AL.IsNullOrEmpty(t))
             {
                 throw OAuthErrors.E("GetOAuthAccessToken", "The OAuthRequestTokenURL must be specified when using OAuth version 1.0.");
             }
 
-            if (AL.fM(m))
+            if (AL.IsNullOrEmpty(m))
             {
                 throw OAuthErrors.E("GetOAuthAccessToken", "The OAuthAccessTokenURL must be specified.");
             }
 
             // Refresh requests use the separate refresh URL when one is set.
-            if ("REFRESH".Equals(F) && !AL.fM(X))
+            if ("REFRESH".Equals(F) && !AL.IsNullOrEmpty(X))
             {
                 outputs.yh("OAuthAccessTokenUrl", X);
             }
 
             // The client id and secret are required for every grant except PASSWORD.
-            if (!AL.EqualsIgnoreCase(F, "PASSWORD") && (AL.fM(P) || AL.fM(j)))
+            if (!AL.EqualsIgnoreCase(F, "PASSWORD") && (AL.IsNullOrEmpty(P) || AL.IsNullOrEmpty(j)))
             {
                 throw OAuthErrors.E("GetOAuthAccessToken", "The OAuthClientId and OAuthClientSecret values must be specified.");
             }
 
-            if (!AL.fM(inputs.nU("authmode")))
+            if (!AL.IsNullOrEmpty(inputs.nU("authmode")))
             {
                 string authMode = inputs.nU("authmode");
                 // Any auth mode other than "web" (case-insensitive) is sent as "App".
@@ -676,27 +676,27 @@ namespace ceo190K {
                 }
             }
 
-            if (!AL.fM(inputs.nU("Verifier")))
+            if (!AL.IsNullOrEmpty(inputs.nU("Verifier")))
             {
                 outputs.yh("verifier", inputs.nU("Verifier"));
             }
 
-            if (!AL.fM(inputs.nU("AuthToken")))
+            if (!AL.IsNullOrEmpty(inputs.nU("AuthToken")))
             {
                 outputs.yh("AuthToken", inputs.nU("AuthToken"));
             }
 
-            if (!AL.fM(inputs.nU("AuthSecret")))
+            if (!AL.IsNullOrEmpty(inputs.nU("AuthSecret")))
             {
                 outputs.yh("AuthSecret", inputs.nU("AuthSecret"));
             }
 
-            if (!AL.fM(inputs.nU("CallbackUrl")))
+            if (!AL.IsNullOrEmpty(inputs.nU("CallbackUrl")))
             {
                 outputs.yh("CallbackUrl", inputs.nU("CallbackUrl"));
             }
 
-            if (!AL.fM(inputs.nU("State")))
+            if (!AL.IsNullOrEmpty(inputs.nU("State")))
             {
                 outputs.yh("State", inputs.nU("State"));
             }
@@ -772,17 +772,17 @@ namespace ceo190K {
         protected internal override void Fn(OperationContext inputs, OperationItem outputs)
         {
             IDataConnection connection = (IDataConnection)inputs.nn("connection");
-            if (!AL.fM(connection.GetConnectionProperty("AzureADResource")))
+            if (!AL.IsNullOrEmpty(connection.GetConnectionProperty("AzureADResource")))
             {
                 a = connection.GetConnectionProperty("AzureADResource");
             }
 
-            if (!AL.fM(connection.GetConnectionProperty(dkl)))
+            if (!AL.IsNullOrEmpty(connection.GetConnectionProperty(dkl)))
             {
                 V = connection.GetConnectionProperty(dkl);
             }
 
-            if (!AL.fM(connection.GetConnectionProperty(s)))
+            if (!AL.IsNullOrEmpty(connection.GetConnectionProperty(s)))
             {
                 // A set ADFS server switches every endpoint to the ADFS URLs in SetEndpointUrls.
                 I = AL.tg(connection.GetConnectionProperty(s), true);
@@ -790,7 +790,7 @@ namespace ceo190K {
 
             // The URLs are rebuilt because the tenant or ADFS server may have changed since
             // construction.
-            if (!AL.fM(V))
+            if (!AL.IsNullOrEmpty(V))
             {
                 SetEndpointUrls();
             }
@@ -801,11 +801,11 @@ namespace ceo190K {
         protected internal override void Fl(OperationContext inputs, OperationItem outputs)
         {
             // A resource takes precedence, so a scope is sent only when no resource is set.
-            if (!AL.fM(a))
+            if (!AL.IsNullOrEmpty(a))
             {
                 outputs.yh("oauthparam:resource", a);
             }
-            else if (!AL.fM(k))
+            else if (!AL.IsNullOrEmpty(k))
             {
                 outputs.yh("oauthparam:scope", k);
             }
@@ -838,7 +838,7 @@ namespace ceo190K {
         private void SetEndpointUrls()
         {
             int endpointIndex = (AL.EqualsIgnoreCase(endpointVersion, "2.0") ? 1 : 0);
-            if (!AL.fM(I))
+            if (!AL.IsNullOrEmpty(I))
             {
                 endpointIndex = 2;
                 if (!I.ToLower().StartsWith("http:") && !I.ToLower().StartsWith("https:"))

@@ -96,7 +96,7 @@ namespace ceo190K
 				r.yh("foldername", base.c);
 
 				string sUpdates = U.p();
-				if (AL.fM(sUpdates))
+				if (AL.IsNullOrEmpty(sUpdates))
 				{
 					throw new OperationException("ExchangeError", "You must specify column(s) to update");
 				}
@@ -116,7 +116,7 @@ namespace ceo190K
 					{
 						string fieldotherxpath = c.GetExtraInfo("other:XPath");
 						// If there's no specific xpath, use the default one built from the table and the field name
-						fieldotherxpath = AL.fM(fieldotherxpath) ? ExchangeProcedureBase.N(base.c) + @"/" + sNamesArray[fieldindex] : fieldotherxpath;
+						fieldotherxpath = AL.IsNullOrEmpty(fieldotherxpath) ? ExchangeProcedureBase.N(base.c) + @"/" + sNamesArray[fieldindex] : fieldotherxpath;
 						// The trailing '#' keys are appended once per matching column, building
 						// parallel lists that the request walks in step.
 						r.yh("fieldotherxpath#", fieldotherxpath);
@@ -141,14 +141,14 @@ namespace ceo190K
 				// A change key given in the statement wins; otherwise the current one is looked up
 				// so the update can still be sent.
 				string folderchangekey = U.Go();
-				if (AL.fM(folderchangekey))
+				if (AL.IsNullOrEmpty(folderchangekey))
 				{
 					folderchangekey = GetFolderChangeKey(base.c, folderId);
 				}
 				r.yh("folderchangekey", folderchangekey);
 
 				string sUpdates = U.m();
-				if (AL.fM(sUpdates))
+				if (AL.IsNullOrEmpty(sUpdates))
 				{
 					throw new OperationException("ExchangeError", "You must specify column(s) to update");
 				}
@@ -164,7 +164,7 @@ namespace ceo190K
 					{
 						string fieldotherxpath = c.GetExtraInfo("other:XPath");
 						// If there's no specific xpath, use the default one built from the table and the field name
-						fieldotherxpath = AL.fM(fieldotherxpath) ? ExchangeProcedureBase.N(base.c) + @"/" + sNamesArray[fieldindex] : fieldotherxpath;
+						fieldotherxpath = AL.IsNullOrEmpty(fieldotherxpath) ? ExchangeProcedureBase.N(base.c) + @"/" + sNamesArray[fieldindex] : fieldotherxpath;
 						r.yh("fieldotherxpath#", fieldotherxpath);
 						r.yh("fieldotherindex#", AL.DefaultIfEmpty(c.GetExtraInfo("other:FieldIndex"), ""));
 						r.yh("fieldotheruri#", c.GetExtraInfo("other:FieldURI"));
@@ -181,7 +181,7 @@ namespace ceo190K
 				r.yh("parentfoldername", U.G());
 				r.yh("folderid", _oRequest.nU("FolderId"));
 				string folderchangekey = U.Go();
-				if (AL.fM(folderchangekey))
+				if (AL.IsNullOrEmpty(folderchangekey))
 				{
 					folderchangekey = GetFolderChangeKey(base.c, _oRequest.nU("FolderId"));
 				}
@@ -226,7 +226,7 @@ namespace ceo190K
 			for (int i = 0; i < vals.Length; i++)
 			{
 				key = vals[i];
-				if (AL.fM(oOutput.nX(key)) == false)
+				if (AL.IsNullOrEmpty(oOutput.nX(key)) == false)
 				{
 					_oRequest.Ul(StringHelpers.Substring(key, 4), oOutput.nX(key));
 				}
@@ -256,17 +256,17 @@ namespace ceo190K
 			_oRequest = req;
 			B(_oRequest, true);
 
-			if (AL.fM(r.nX("emailaddress")))
+			if (AL.IsNullOrEmpty(r.nX("emailaddress")))
 			{
 				throw new OperationException("401", "The email address must be specified.");
 			}
 
-			if (AL.fM(r.nX("itemid")))
+			if (AL.IsNullOrEmpty(r.nX("itemid")))
 			{
 				throw new OperationException("401", "ItemId must be specified.");
 			}
 
-			if (AL.fM(r.nX("sendmeetinginvitations")) == false)
+			if (AL.IsNullOrEmpty(r.nX("sendmeetinginvitations")) == false)
 			{
 				string param = r.nX("sendmeetinginvitations").ToLower();
 				if (!(param.Equals("sendtonone") || param.Equals("sendonlytoall") || param.Equals("sendtoallandsavecopy") || param.Equals("sendonlytochanged")))

@@ -98,7 +98,7 @@ namespace ceo190K {
       catch (Exception ex1) {
         // Only a reply holding a SOAP fault is rewritten; any other failure, including a
         // fault-free error reply, keeps its exception.
-        if (!AL.fM(xml) && xml.IndexOf("<s:Fault>") > -1) {
+        if (!AL.IsNullOrEmpty(xml) && xml.IndexOf("<s:Fault>") > -1) {
           responseSchema.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
           responseSchema.Put("/Envelope/Body/Fault/faultstring", "MessageText");
 

@@ -84,7 +84,7 @@ namespace ceo190K {
       catch (Exception ex1) {
         // Only a SOAP fault reply is rewritten here; the ExchangeException thrown above is wrapped
         // unchanged.
-        if (!AL.fM(xml) && xml.IndexOf("<s:Fault>") > -1) {
+        if (!AL.IsNullOrEmpty(xml) && xml.IndexOf("<s:Fault>") > -1) {
           responseSchema.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
           responseSchema.Put("/Envelope/Body/Fault/faultstring", "MessageText");
 
@@ -138,7 +138,7 @@ namespace ceo190K {
         if (!"Recurrence_Type,Recurrence_Duration".Contains(fieldName)) {
           // A field with an index is written as IndexedFieldURI carrying both the URI and the
           // index; a field without one is written as a plain FieldURI.
-          if (AL.fM(fieldIndex)) {
+          if (AL.IsNullOrEmpty(fieldIndex)) {
             urifield = updateField + "/t:FieldURI@FieldURI";
             sb.Set(urifield, fieldUri);
           } else {
@@ -156,7 +156,7 @@ namespace ceo190K {
           }
 
           // A given XPath replaces the path built above, including any aggregate child.
-          if (!AL.fM(fieldXpath)) {
+          if (!AL.IsNullOrEmpty(fieldXpath)) {
             urifield = updateField + "/" + u(updateTag, fieldXpath, fieldIndex);
           }
           // One trailing slash is removed so the path does not end in an empty step.
@@ -181,8 +181,8 @@ namespace ceo190K {
 
           // An index also becomes the Key attribute, on the marked element if there is one and on
           // the value element otherwise.
-          if (!AL.fM(fieldIndex)) {
-            if (!AL.fM(keyattr)) {
+          if (!AL.IsNullOrEmpty(fieldIndex)) {
+            if (!AL.IsNullOrEmpty(keyattr)) {
               sb.Set(keyattr + "@Key", fieldIndex);
             } else {
               sb.Set(urifield + "@Key", fieldIndex);

@@ -70,7 +70,7 @@ namespace System.Data.CData.Exchange {
 			{
 				// This cheap case-insensitive substring test runs before the string is parsed, so
 				// strings without the key skip parsing entirely.
-				if (!AL.fM(connectionString) && connectionString.IndexOf("OEMKey", StringComparison.CurrentCultureIgnoreCase) > -1)
+				if (!AL.IsNullOrEmpty(connectionString) && connectionString.IndexOf("OEMKey", StringComparison.CurrentCultureIgnoreCase) > -1)
 				{
 					ConnectionStringReader cL = new ConnectionStringReader(connectionString);
 					ConnectionStringPair cC;
@@ -267,7 +267,7 @@ namespace System.Data.CData.Exchange {
 			get {
 				string catalogName = DataConnection.GetCatalogName();
 				// An empty catalog name is reported as null.
-				if (!AL.fM(catalogName)) {
+				if (!AL.IsNullOrEmpty(catalogName)) {
 					return catalogName;
 				}
 				return null;
@@ -439,7 +439,7 @@ namespace System.Data.CData.Exchange {
 				else
 				{
 					string oEMKey = w.GetConnectionProperty("OEMKey");
-					if (!AL.fM(oEMKey))
+					if (!AL.IsNullOrEmpty(oEMKey))
 					{
 						// A rejected OEM key falls back to the same runtime key check used when no
 						// OEM key is set.

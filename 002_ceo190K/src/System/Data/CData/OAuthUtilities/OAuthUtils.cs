@@ -320,7 +320,7 @@ namespace System.Data.CData.OAuthUtilities {
 
 		private void AddParamIfMissing(string key, string value)
 		{
-			if( ContainsKeyValue(key, true) < 0 && !AL.fM(value) ) {
+			if( ContainsKeyValue(key, true) < 0 && !AL.IsNullOrEmpty(value) ) {
 				m_Hashtable.Add(new OAuthParameter(key,value));
 			}
 		}
@@ -464,7 +464,7 @@ namespace System.Data.CData.OAuthUtilities {
 					alEncode.Add(EncodeParam(h.W(), OauthVersion) + "=" + EncodeParam(h.Q(), OauthVersion) );
 				}
 			}
-			if( !( (AL.fM(DataForm)) || AL.fM(FormContentType) )) {
+			if( !( (AL.IsNullOrEmpty(DataForm)) || AL.IsNullOrEmpty(FormContentType) )) {
 				if(FormContentType.ToLower().Equals ("application/x-www-form-urlencoded")) {
 					if(Path.Length > 0) {
 						Path += "&";
@@ -647,7 +647,7 @@ namespace System.Data.CData.OAuthUtilities {
 			int index;
 			// The error is thrown straight away only when there is no body. Otherwise the body is
 			// parsed first so any returned token is kept, and the error is thrown at the end.
-			if (Error != null && AL.fM(strResp)) {
+			if (Error != null && AL.IsNullOrEmpty(strResp)) {
 				throw Error;
 			}
 			// Clears the request parameters. After a token call, only the parsed response values
@@ -709,7 +709,7 @@ namespace System.Data.CData.OAuthUtilities {
 						TokenKVPairs.Add(x);
 						TokenKVPairs.Add(y);
 					}else {
-						if(!AL.fM(temp))
+						if(!AL.IsNullOrEmpty(temp))
 						{
 							TokenKVPairs.Add(temp);
 							TokenKVPairs.Add("");
@@ -789,7 +789,7 @@ namespace System.Data.CData.OAuthUtilities {
 				HttpConfigObj.xS("Basic " + AL.fP(ConsumerKey + ":" + ConsumerSecret)); 
 			}
 			HttpPostData.S((IResponseEvents)new NullOAuthEventHandler());
-			if(!AL.fM(DataForm))
+			if(!AL.IsNullOrEmpty(DataForm))
 			{
 				HttpPostData.r(DataForm);
 				HttpConfigObj.xi(FormContentType);
@@ -802,20 +802,20 @@ namespace System.Data.CData.OAuthUtilities {
 				}
 			}
 
-			if (AL.fM(AccessTokenURL)) {
+			if (AL.IsNullOrEmpty(AccessTokenURL)) {
 				throw OAuthErrors.E("OAuthException", "No access token URL specified.", new object[0]);
 			}
 
 			//1.0
 			if(OauthVersion==OAUTH_VERSION_1)
 			{
-				if(!AL.fM(Verifier)) {
+				if(!AL.IsNullOrEmpty(Verifier)) {
 					AddParamIfMissing("oauth_verifier", Verifier);
 				}
-				if (AL.fM(ConsumerKey)) {
+				if (AL.IsNullOrEmpty(ConsumerKey)) {
 					throw OAuthErrors.E("OAuthException", "No client Id specified in ClientId property.", new object[0]);
 				}
-				if (AL.fM(ConsumerSecret)) {
+				if (AL.IsNullOrEmpty(ConsumerSecret)) {
 					throw OAuthErrors.E("OAuthException", "No client secret specified in ClientSecret property.", new object[0]);
 				}
 			}
@@ -843,7 +843,7 @@ namespace System.Data.CData.OAuthUtilities {
 					}
 
 					if(AccessTokenGrantType == AUTHORIZATIONCODE) {
-						if (AL.fM(Verifier)) {
+						if (AL.IsNullOrEmpty(Verifier)) {
 							throw OAuthErrors.E("OAuthException", "No AuthorizationCode specified.", new object[0]);
 						}
 					}
@@ -864,7 +864,7 @@ namespace System.Data.CData.OAuthUtilities {
 						}
 						if (AccessTokenGrantType != REFRESHTOKEN) {
 							AddParamIfMissing("code", Verifier);
-							if (AL.fM(CallbackURL)) {
+							if (AL.IsNullOrEmpty(CallbackURL)) {
 								// With no callback set, the out-of-band redirect URI is used. The
 								// same rule applies in GetAuthorizationURL.
 								AddParamIfMissing("redirect_uri", "urn:ietf:wg:oauth:2.0:oob");
@@ -872,7 +872,7 @@ namespace System.Data.CData.OAuthUtilities {
 								AddParamIfMissing("redirect_uri", CallbackURL);
 							}
 						} else {
-							if (AL.fM(RefreshToken)) {
+							if (AL.IsNullOrEmpty(RefreshToken)) {
 								throw OAuthErrors.E("OAuthException", "RefreshToken is required to refresh the access token.", new object[0]);
 							}
 							AddParamIfMissing("refresh_token", RefreshToken);
@@ -954,7 +954,7 @@ namespace System.Data.CData.OAuthUtilities {
 		public string GetAuthorizationString(string HttpMethod, string URL) {
 
 			TextBuilder sb = new TextBuilder();
-			if( (AccessType == SIG_TYPE_REQUEST) && !AL.fM(URL)) {
+			if( (AccessType == SIG_TYPE_REQUEST) && !AL.IsNullOrEmpty(URL)) {
 				sb.Append(URL);
 				// The separator is '?' unless the URL already has a query.
 				sb.Append(URL.IndexOf('?') < 0?'?':'&');
@@ -982,17 +982,17 @@ namespace System.Data.CData.OAuthUtilities {
 
 		public void RequestToken(string RequestTokenURL) {
 
-			if (AL.fM(ConsumerKey)) {
+			if (AL.IsNullOrEmpty(ConsumerKey)) {
 				throw OAuthErrors.E("OAuthException", "No client Id specified in ClientId property.", new object[0]);
 			}
-			if (AL.fM(ConsumerSecret)) {
+			if (AL.IsNullOrEmpty(ConsumerSecret)) {
 				throw OAuthErrors.E("OAuthException", "No client secret specified in ClientSecret property.", new object[0]);
 			}
-			if (AL.fM(RequestTokenURL)) {
+			if (AL.IsNullOrEmpty(RequestTokenURL)) {
 				throw OAuthErrors.E("OAuthException", "No request token URL specified.", new object[0]);
 			}
 
-			if (AL.fM(CallbackURL)) {
+			if (AL.IsNullOrEmpty(CallbackURL)) {
 				AddParamIfMissing("oauth_callback", "oob");
 			}else{
 				AddParamIfMissing("oauth_callback", CallbackURL);
@@ -1011,7 +1011,7 @@ namespace System.Data.CData.OAuthUtilities {
 
 		public string GetAuthorizationURL(string authorizationURL, OrderedNameMap extraParams) {
 
-			if (AL.fM(authorizationURL)) {
+			if (AL.IsNullOrEmpty(authorizationURL)) {
 				throw OAuthErrors.E("OAuthException", "No authorization URL specified.", new object[0]);
 			}
 
@@ -1039,13 +1039,13 @@ namespace System.Data.CData.OAuthUtilities {
 			{
 				if(OauthVersion==OAUTH_VERSION_1)
 				{
-					if (AL.fM(Token)) {
+					if (AL.IsNullOrEmpty(Token)) {
 						throw OAuthErrors.E("OAuthException", "No token specified in Token property.", new object[0]);
 					}
 					authURL.Append( "oauth_token=");
 					authURL.Append(EncodeParam(Token, OauthVersion));
 				}else if(OauthVersion==OAUTH_VERSION_2) {
-					if (AL.fM(ConsumerKey)) {
+					if (AL.IsNullOrEmpty(ConsumerKey)) {
 						throw OAuthErrors.E("OAuthException", "No client Id specified in ClientId property.", new object[0]);
 					}
 					if( (AccessTokenGrantType != AUTHORIZATIONCODE) &&  (AccessTokenGrantType != IMPLICIT)  && 
@@ -1056,7 +1056,7 @@ namespace System.Data.CData.OAuthUtilities {
 					// The code grant asks for "code". Implicit and web_server both ask for
 					// "token".
 					AddParamIfMissing("response_type",((AccessTokenGrantType == AUTHORIZATIONCODE)  ? "code" : "token"));
-					if (AL.fM(CallbackURL)) {
+					if (AL.IsNullOrEmpty(CallbackURL)) {
 						AddParamIfMissing("redirect_uri","urn:ietf:wg:oauth:2.0:oob");
 					}else {
 						AddParamIfMissing("redirect_uri",CallbackURL);
@@ -1093,18 +1093,18 @@ namespace System.Data.CData.OAuthUtilities {
 			HttpExchange HttpPostData = new HttpExchange(HttpConfigObj);
 
 			TextBuilder sb = new TextBuilder();
-			String data = ("grant_type=password&username=" + AL.EscapeUrl(UN)+"&password=" + AL.EscapeUrl(PW)+ ( (AL.fM(scope)) ? "" : ("&scope="+AL.EscapeUrl(scope))));
+			String data = ("grant_type=password&username=" + AL.EscapeUrl(UN)+"&password=" + AL.EscapeUrl(PW)+ ( (AL.IsNullOrEmpty(scope)) ? "" : ("&scope="+AL.EscapeUrl(scope))));
 			sb.Append(data);
 
 			if(UsingBasicAuth) {
 				HttpConfigObj.xS("Basic " + AL.fP(this.ConsumerKey + ":" + this.ConsumerSecret));
 			} else{
-				if(!AL.fM(this.ConsumerKey)) {
+				if(!AL.IsNullOrEmpty(this.ConsumerKey)) {
 					// client_id and client_secret are encoded like username, password and
 					// scope.
 					sb.Append("&client_id=").Append(AL.EscapeUrl(this.ConsumerKey));
 				}
-				if(!AL.fM(this.ConsumerSecret)) {
+				if(!AL.IsNullOrEmpty(this.ConsumerSecret)) {
 					sb.Append("&client_secret=").Append(AL.EscapeUrl(this.ConsumerSecret));
 				}
 			}
