@@ -149,9 +149,9 @@ namespace ceo190K {
 		internal string T(ConfigSetting config) {
 			ExchangeDataConnection connection = DataConnection;
 			if (config.Value != null) {
-				connection.SetConnectionProperty(AL.Md(config.Name), config.Value);
+				connection.SetConnectionProperty(AL.PropertyKey(config.Name), config.Value);
 			}
-			return connection.GetConnectionProperty(AL.Md(config.Name));
+			return connection.GetConnectionProperty(AL.PropertyKey(config.Name));
 		}
 	}
 

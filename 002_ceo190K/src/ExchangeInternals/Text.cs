@@ -111,7 +111,8 @@ namespace ceo190K {
 			}
 			return true;
 		}
-		public static string Md(string name) {
+		/// <summary>The key a connection property is kept under: its name in lower case.</summary>
+		public static string PropertyKey(string name) {
 			return name == null ? null : name.ToLowerInvariant();
 		}
 		/// <summary>Replaces every occurrence of a text.</summary>

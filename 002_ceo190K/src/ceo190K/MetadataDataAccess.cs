@@ -532,7 +532,7 @@ namespace ceo190K {
 																	for (int index = 0; index < properties.B(); index++)
 																	{
 																		OperationItem property = properties.Y(index);
-																		string name = AL.Md(property.nX("PropertyName"));
+																		string name = AL.PropertyKey(property.nX("PropertyName"));
 																		// These three properties are skipped, so their Value
 																		// column is never filled from the live connection.
 																		condition = StringHelpers.EqualsIgnoreCase(name, "RTK") || StringHelpers.EqualsIgnoreCase(name, "OAuthClientId") || StringHelpers.EqualsIgnoreCase(name, "OAuthClientSecret");

@@ -466,11 +466,11 @@ namespace System.Data.CData.Exchange {
 		}
 	
 		public void SetConnectionProperty(string name, object value) {
-			avo.Put(AL.Md(name), value);
+			avo.Put(AL.PropertyKey(name), value);
 			// Only names starting with "_modify_" reach an existing data connection immediately.
 			// Other names are only stored and apply when properties are next pushed.
 			if (w != null && name.StartsWith("_modify_")) {
-				w.SetConnectionProperty(AL.Md(name), string.Concat(value));
+				w.SetConnectionProperty(AL.PropertyKey(name), string.Concat(value));
 			}
 		}
 	
@@ -545,267 +545,267 @@ namespace System.Data.CData.Exchange {
 			// Values already present in avo take precedence, and the builder fills in only missing
 			// keys. For example, SetConnectionProperty("Timeout", "60") before Open keeps 60
 			// whatever the string says.
-			if (!avo.ContainsKey(AL.Md("AlwaysRequestTableDependencies")))
+			if (!avo.ContainsKey(AL.PropertyKey("AlwaysRequestTableDependencies")))
 			{
-				avo.Put(AL.Md("AlwaysRequestTableDependencies"), connectionStringBuilder.AlwaysRequestTableDependencies.ToString());
+				avo.Put(AL.PropertyKey("AlwaysRequestTableDependencies"), connectionStringBuilder.AlwaysRequestTableDependencies.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("AuthScheme")))
+			if (!avo.ContainsKey(AL.PropertyKey("AuthScheme")))
 			{
-				avo.Put(AL.Md("AuthScheme"), connectionStringBuilder.AuthScheme.ToString());
+				avo.Put(AL.PropertyKey("AuthScheme"), connectionStringBuilder.AuthScheme.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("AutoCache")))
+			if (!avo.ContainsKey(AL.PropertyKey("AutoCache")))
 			{
-				avo.Put(AL.Md("AutoCache"), connectionStringBuilder.AutoCache.ToString());
+				avo.Put(AL.PropertyKey("AutoCache"), connectionStringBuilder.AutoCache.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("BodyType")))
+			if (!avo.ContainsKey(AL.PropertyKey("BodyType")))
 			{
-				avo.Put(AL.Md("BodyType"), connectionStringBuilder.BodyType.ToString());
+				avo.Put(AL.PropertyKey("BodyType"), connectionStringBuilder.BodyType.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("CacheConnection")))
+			if (!avo.ContainsKey(AL.PropertyKey("CacheConnection")))
 			{
-				avo.Put(AL.Md("CacheConnection"), connectionStringBuilder.CacheConnection.ToString());
+				avo.Put(AL.PropertyKey("CacheConnection"), connectionStringBuilder.CacheConnection.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("CacheLocation")))
+			if (!avo.ContainsKey(AL.PropertyKey("CacheLocation")))
 			{
-				avo.Put(AL.Md("CacheLocation"), connectionStringBuilder.CacheLocation.ToString());
+				avo.Put(AL.PropertyKey("CacheLocation"), connectionStringBuilder.CacheLocation.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("CacheMetadata")))
+			if (!avo.ContainsKey(AL.PropertyKey("CacheMetadata")))
 			{
-				avo.Put(AL.Md("CacheMetadata"), connectionStringBuilder.CacheMetadata.ToString());
+				avo.Put(AL.PropertyKey("CacheMetadata"), connectionStringBuilder.CacheMetadata.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("CacheProvider")))
+			if (!avo.ContainsKey(AL.PropertyKey("CacheProvider")))
 			{
-				avo.Put(AL.Md("CacheProvider"), connectionStringBuilder.CacheProvider.ToString());
+				avo.Put(AL.PropertyKey("CacheProvider"), connectionStringBuilder.CacheProvider.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("CacheTolerance")))
+			if (!avo.ContainsKey(AL.PropertyKey("CacheTolerance")))
 			{
-				avo.Put(AL.Md("CacheTolerance"), connectionStringBuilder.CacheTolerance.ToString());
+				avo.Put(AL.PropertyKey("CacheTolerance"), connectionStringBuilder.CacheTolerance.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("ConnectionLifeTime")))
+			if (!avo.ContainsKey(AL.PropertyKey("ConnectionLifeTime")))
 			{
-				avo.Put(AL.Md("ConnectionLifeTime"), connectionStringBuilder.ConnectionLifeTime.ToString());
+				avo.Put(AL.PropertyKey("ConnectionLifeTime"), connectionStringBuilder.ConnectionLifeTime.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("DisableServerSideFiltering")))
+			if (!avo.ContainsKey(AL.PropertyKey("DisableServerSideFiltering")))
 			{
-				avo.Put(AL.Md("DisableServerSideFiltering"), connectionStringBuilder.DisableServerSideFiltering.ToString());
+				avo.Put(AL.PropertyKey("DisableServerSideFiltering"), connectionStringBuilder.DisableServerSideFiltering.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("FirewallPassword")))
+			if (!avo.ContainsKey(AL.PropertyKey("FirewallPassword")))
 			{
-				avo.Put(AL.Md("FirewallPassword"), connectionStringBuilder.FirewallPassword.ToString());
+				avo.Put(AL.PropertyKey("FirewallPassword"), connectionStringBuilder.FirewallPassword.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("FirewallPort")))
+			if (!avo.ContainsKey(AL.PropertyKey("FirewallPort")))
 			{
-				avo.Put(AL.Md("FirewallPort"), connectionStringBuilder.FirewallPort.ToString());
+				avo.Put(AL.PropertyKey("FirewallPort"), connectionStringBuilder.FirewallPort.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("FirewallServer")))
+			if (!avo.ContainsKey(AL.PropertyKey("FirewallServer")))
 			{
-				avo.Put(AL.Md("FirewallServer"), connectionStringBuilder.FirewallServer.ToString());
+				avo.Put(AL.PropertyKey("FirewallServer"), connectionStringBuilder.FirewallServer.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("FirewallType")))
+			if (!avo.ContainsKey(AL.PropertyKey("FirewallType")))
 			{
-				avo.Put(AL.Md("FirewallType"), connectionStringBuilder.FirewallType.ToString());
+				avo.Put(AL.PropertyKey("FirewallType"), connectionStringBuilder.FirewallType.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("FirewallUser")))
+			if (!avo.ContainsKey(AL.PropertyKey("FirewallUser")))
 			{
-				avo.Put(AL.Md("FirewallUser"), connectionStringBuilder.FirewallUser.ToString());
+				avo.Put(AL.PropertyKey("FirewallUser"), connectionStringBuilder.FirewallUser.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("GroupId")))
+			if (!avo.ContainsKey(AL.PropertyKey("GroupId")))
 			{
-				avo.Put(AL.Md("GroupId"), connectionStringBuilder.GroupId.ToString());
+				avo.Put(AL.PropertyKey("GroupId"), connectionStringBuilder.GroupId.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("ImpersonationType")))
+			if (!avo.ContainsKey(AL.PropertyKey("ImpersonationType")))
 			{
-				avo.Put(AL.Md("ImpersonationType"), connectionStringBuilder.ImpersonationType.ToString());
+				avo.Put(AL.PropertyKey("ImpersonationType"), connectionStringBuilder.ImpersonationType.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("ImpersonationUser")))
+			if (!avo.ContainsKey(AL.PropertyKey("ImpersonationUser")))
 			{
-				avo.Put(AL.Md("ImpersonationUser"), connectionStringBuilder.ImpersonationUser.ToString());
+				avo.Put(AL.PropertyKey("ImpersonationUser"), connectionStringBuilder.ImpersonationUser.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("IncludeContent")))
+			if (!avo.ContainsKey(AL.PropertyKey("IncludeContent")))
 			{
-				avo.Put(AL.Md("IncludeContent"), connectionStringBuilder.IncludeContent.ToString());
+				avo.Put(AL.PropertyKey("IncludeContent"), connectionStringBuilder.IncludeContent.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("InitiateOAuth")))
+			if (!avo.ContainsKey(AL.PropertyKey("InitiateOAuth")))
 			{
-				avo.Put(AL.Md("InitiateOAuth"), connectionStringBuilder.InitiateOAuth.ToString());
+				avo.Put(AL.PropertyKey("InitiateOAuth"), connectionStringBuilder.InitiateOAuth.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("Location")))
+			if (!avo.ContainsKey(AL.PropertyKey("Location")))
 			{
-				avo.Put(AL.Md("Location"), connectionStringBuilder.Location.ToString());
+				avo.Put(AL.PropertyKey("Location"), connectionStringBuilder.Location.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("Logfile")))
+			if (!avo.ContainsKey(AL.PropertyKey("Logfile")))
 			{
-				avo.Put(AL.Md("Logfile"), connectionStringBuilder.Logfile.ToString());
+				avo.Put(AL.PropertyKey("Logfile"), connectionStringBuilder.Logfile.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("MaxLogFileCount")))
+			if (!avo.ContainsKey(AL.PropertyKey("MaxLogFileCount")))
 			{
-				avo.Put(AL.Md("MaxLogFileCount"), connectionStringBuilder.MaxLogFileCount.ToString());
+				avo.Put(AL.PropertyKey("MaxLogFileCount"), connectionStringBuilder.MaxLogFileCount.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("MaxLogFileSize")))
+			if (!avo.ContainsKey(AL.PropertyKey("MaxLogFileSize")))
 			{
-				avo.Put(AL.Md("MaxLogFileSize"), connectionStringBuilder.MaxLogFileSize.ToString());
+				avo.Put(AL.PropertyKey("MaxLogFileSize"), connectionStringBuilder.MaxLogFileSize.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("MaxRows")))
+			if (!avo.ContainsKey(AL.PropertyKey("MaxRows")))
 			{
-				avo.Put(AL.Md("MaxRows"), connectionStringBuilder.MaxRows.ToString());
+				avo.Put(AL.PropertyKey("MaxRows"), connectionStringBuilder.MaxRows.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("OAuthAccessToken")))
+			if (!avo.ContainsKey(AL.PropertyKey("OAuthAccessToken")))
 			{
-				avo.Put(AL.Md("OAuthAccessToken"), connectionStringBuilder.OAuthAccessToken.ToString());
+				avo.Put(AL.PropertyKey("OAuthAccessToken"), connectionStringBuilder.OAuthAccessToken.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("OAuthClientId")))
+			if (!avo.ContainsKey(AL.PropertyKey("OAuthClientId")))
 			{
-				avo.Put(AL.Md("OAuthClientId"), connectionStringBuilder.OAuthClientId.ToString());
+				avo.Put(AL.PropertyKey("OAuthClientId"), connectionStringBuilder.OAuthClientId.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("OAuthClientSecret")))
+			if (!avo.ContainsKey(AL.PropertyKey("OAuthClientSecret")))
 			{
-				avo.Put(AL.Md("OAuthClientSecret"), connectionStringBuilder.OAuthClientSecret.ToString());
+				avo.Put(AL.PropertyKey("OAuthClientSecret"), connectionStringBuilder.OAuthClientSecret.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("OAuthGrantType")))
+			if (!avo.ContainsKey(AL.PropertyKey("OAuthGrantType")))
 			{
-				avo.Put(AL.Md("OAuthGrantType"), connectionStringBuilder.OAuthGrantType.ToString());
+				avo.Put(AL.PropertyKey("OAuthGrantType"), connectionStringBuilder.OAuthGrantType.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("OAuthSettingsLocation")))
+			if (!avo.ContainsKey(AL.PropertyKey("OAuthSettingsLocation")))
 			{
-				avo.Put(AL.Md("OAuthSettingsLocation"), connectionStringBuilder.OAuthSettingsLocation.ToString());
+				avo.Put(AL.PropertyKey("OAuthSettingsLocation"), connectionStringBuilder.OAuthSettingsLocation.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("OAuthVerifier")))
+			if (!avo.ContainsKey(AL.PropertyKey("OAuthVerifier")))
 			{
-				avo.Put(AL.Md("OAuthVerifier"), connectionStringBuilder.OAuthVerifier.ToString());
+				avo.Put(AL.PropertyKey("OAuthVerifier"), connectionStringBuilder.OAuthVerifier.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("Offline")))
+			if (!avo.ContainsKey(AL.PropertyKey("Offline")))
 			{
-				avo.Put(AL.Md("Offline"), connectionStringBuilder.Offline.ToString());
+				avo.Put(AL.PropertyKey("Offline"), connectionStringBuilder.Offline.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("Other")))
+			if (!avo.ContainsKey(AL.PropertyKey("Other")))
 			{
-				avo.Put(AL.Md("Other"), connectionStringBuilder.Other.ToString());
+				avo.Put(AL.PropertyKey("Other"), connectionStringBuilder.Other.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("PageSize")))
+			if (!avo.ContainsKey(AL.PropertyKey("PageSize")))
 			{
-				avo.Put(AL.Md("PageSize"), connectionStringBuilder.PageSize.ToString());
+				avo.Put(AL.PropertyKey("PageSize"), connectionStringBuilder.PageSize.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("Password")))
+			if (!avo.ContainsKey(AL.PropertyKey("Password")))
 			{
-				avo.Put(AL.Md("Password"), connectionStringBuilder.Password.ToString());
+				avo.Put(AL.PropertyKey("Password"), connectionStringBuilder.Password.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("Platform")))
+			if (!avo.ContainsKey(AL.PropertyKey("Platform")))
 			{
-				avo.Put(AL.Md("Platform"), connectionStringBuilder.Platform.ToString());
+				avo.Put(AL.PropertyKey("Platform"), connectionStringBuilder.Platform.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("PoolIdleTimeout")))
+			if (!avo.ContainsKey(AL.PropertyKey("PoolIdleTimeout")))
 			{
-				avo.Put(AL.Md("PoolIdleTimeout"), connectionStringBuilder.PoolIdleTimeout.ToString());
+				avo.Put(AL.PropertyKey("PoolIdleTimeout"), connectionStringBuilder.PoolIdleTimeout.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("PoolMaxSize")))
+			if (!avo.ContainsKey(AL.PropertyKey("PoolMaxSize")))
 			{
-				avo.Put(AL.Md("PoolMaxSize"), connectionStringBuilder.PoolMaxSize.ToString());
+				avo.Put(AL.PropertyKey("PoolMaxSize"), connectionStringBuilder.PoolMaxSize.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("PoolMinSize")))
+			if (!avo.ContainsKey(AL.PropertyKey("PoolMinSize")))
 			{
-				avo.Put(AL.Md("PoolMinSize"), connectionStringBuilder.PoolMinSize.ToString());
+				avo.Put(AL.PropertyKey("PoolMinSize"), connectionStringBuilder.PoolMinSize.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("PoolWaitTime")))
+			if (!avo.ContainsKey(AL.PropertyKey("PoolWaitTime")))
 			{
-				avo.Put(AL.Md("PoolWaitTime"), connectionStringBuilder.PoolWaitTime.ToString());
+				avo.Put(AL.PropertyKey("PoolWaitTime"), connectionStringBuilder.PoolWaitTime.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("ProxyAuthScheme")))
+			if (!avo.ContainsKey(AL.PropertyKey("ProxyAuthScheme")))
 			{
-				avo.Put(AL.Md("ProxyAuthScheme"), connectionStringBuilder.ProxyAuthScheme.ToString());
+				avo.Put(AL.PropertyKey("ProxyAuthScheme"), connectionStringBuilder.ProxyAuthScheme.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("ProxyAutoDetect")))
+			if (!avo.ContainsKey(AL.PropertyKey("ProxyAutoDetect")))
 			{
-				avo.Put(AL.Md("ProxyAutoDetect"), connectionStringBuilder.ProxyAutoDetect.ToString());
+				avo.Put(AL.PropertyKey("ProxyAutoDetect"), connectionStringBuilder.ProxyAutoDetect.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("ProxyExceptions")))
+			if (!avo.ContainsKey(AL.PropertyKey("ProxyExceptions")))
 			{
-				avo.Put(AL.Md("ProxyExceptions"), connectionStringBuilder.ProxyExceptions.ToString());
+				avo.Put(AL.PropertyKey("ProxyExceptions"), connectionStringBuilder.ProxyExceptions.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("ProxyPassword")))
+			if (!avo.ContainsKey(AL.PropertyKey("ProxyPassword")))
 			{
-				avo.Put(AL.Md("ProxyPassword"), connectionStringBuilder.ProxyPassword.ToString());
+				avo.Put(AL.PropertyKey("ProxyPassword"), connectionStringBuilder.ProxyPassword.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("ProxyPort")))
+			if (!avo.ContainsKey(AL.PropertyKey("ProxyPort")))
 			{
-				avo.Put(AL.Md("ProxyPort"), connectionStringBuilder.ProxyPort.ToString());
+				avo.Put(AL.PropertyKey("ProxyPort"), connectionStringBuilder.ProxyPort.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("ProxyServer")))
+			if (!avo.ContainsKey(AL.PropertyKey("ProxyServer")))
 			{
-				avo.Put(AL.Md("ProxyServer"), connectionStringBuilder.ProxyServer.ToString());
+				avo.Put(AL.PropertyKey("ProxyServer"), connectionStringBuilder.ProxyServer.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("ProxySSLType")))
+			if (!avo.ContainsKey(AL.PropertyKey("ProxySSLType")))
 			{
-				avo.Put(AL.Md("ProxySSLType"), connectionStringBuilder.ProxySSLType.ToString());
+				avo.Put(AL.PropertyKey("ProxySSLType"), connectionStringBuilder.ProxySSLType.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("ProxyUser")))
+			if (!avo.ContainsKey(AL.PropertyKey("ProxyUser")))
 			{
-				avo.Put(AL.Md("ProxyUser"), connectionStringBuilder.ProxyUser.ToString());
+				avo.Put(AL.PropertyKey("ProxyUser"), connectionStringBuilder.ProxyUser.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("PseudoColumns")))
+			if (!avo.ContainsKey(AL.PropertyKey("PseudoColumns")))
 			{
-				avo.Put(AL.Md("PseudoColumns"), connectionStringBuilder.PseudoColumns.ToString());
+				avo.Put(AL.PropertyKey("PseudoColumns"), connectionStringBuilder.PseudoColumns.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("Readonly")))
+			if (!avo.ContainsKey(AL.PropertyKey("Readonly")))
 			{
-				avo.Put(AL.Md("Readonly"), connectionStringBuilder.Readonly.ToString());
+				avo.Put(AL.PropertyKey("Readonly"), connectionStringBuilder.Readonly.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("RTK")))
+			if (!avo.ContainsKey(AL.PropertyKey("RTK")))
 			{
-				avo.Put(AL.Md("RTK"), connectionStringBuilder.RTK.ToString());
+				avo.Put(AL.PropertyKey("RTK"), connectionStringBuilder.RTK.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("Schema")))
+			if (!avo.ContainsKey(AL.PropertyKey("Schema")))
 			{
-				avo.Put(AL.Md("Schema"), connectionStringBuilder.Schema.ToString());
+				avo.Put(AL.PropertyKey("Schema"), connectionStringBuilder.Schema.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("Server")))
+			if (!avo.ContainsKey(AL.PropertyKey("Server")))
 			{
-				avo.Put(AL.Md("Server"), connectionStringBuilder.Server.ToString());
+				avo.Put(AL.PropertyKey("Server"), connectionStringBuilder.Server.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("SSLServerCert")))
+			if (!avo.ContainsKey(AL.PropertyKey("SSLServerCert")))
 			{
-				avo.Put(AL.Md("SSLServerCert"), connectionStringBuilder.SSLServerCert.ToString());
+				avo.Put(AL.PropertyKey("SSLServerCert"), connectionStringBuilder.SSLServerCert.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("SupportEnhancedSQL")))
+			if (!avo.ContainsKey(AL.PropertyKey("SupportEnhancedSQL")))
 			{
-				avo.Put(AL.Md("SupportEnhancedSQL"), connectionStringBuilder.SupportEnhancedSQL.ToString());
+				avo.Put(AL.PropertyKey("SupportEnhancedSQL"), connectionStringBuilder.SupportEnhancedSQL.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("Tables")))
+			if (!avo.ContainsKey(AL.PropertyKey("Tables")))
 			{
-				avo.Put(AL.Md("Tables"), connectionStringBuilder.Tables.ToString());
+				avo.Put(AL.PropertyKey("Tables"), connectionStringBuilder.Tables.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("Tenant")))
+			if (!avo.ContainsKey(AL.PropertyKey("Tenant")))
 			{
-				avo.Put(AL.Md("Tenant"), connectionStringBuilder.Tenant.ToString());
+				avo.Put(AL.PropertyKey("Tenant"), connectionStringBuilder.Tenant.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("Timeout")))
+			if (!avo.ContainsKey(AL.PropertyKey("Timeout")))
 			{
-				avo.Put(AL.Md("Timeout"), connectionStringBuilder.Timeout.ToString());
+				avo.Put(AL.PropertyKey("Timeout"), connectionStringBuilder.Timeout.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("UseConnectionPooling")))
+			if (!avo.ContainsKey(AL.PropertyKey("UseConnectionPooling")))
 			{
-				avo.Put(AL.Md("UseConnectionPooling"), connectionStringBuilder.UseConnectionPooling.ToString());
+				avo.Put(AL.PropertyKey("UseConnectionPooling"), connectionStringBuilder.UseConnectionPooling.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("User")))
+			if (!avo.ContainsKey(AL.PropertyKey("User")))
 			{
-				avo.Put(AL.Md("User"), connectionStringBuilder.User.ToString());
+				avo.Put(AL.PropertyKey("User"), connectionStringBuilder.User.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("UserId")))
+			if (!avo.ContainsKey(AL.PropertyKey("UserId")))
 			{
-				avo.Put(AL.Md("UserId"), connectionStringBuilder.UserId.ToString());
+				avo.Put(AL.PropertyKey("UserId"), connectionStringBuilder.UserId.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("Verbosity")))
+			if (!avo.ContainsKey(AL.PropertyKey("Verbosity")))
 			{
-				avo.Put(AL.Md("Verbosity"), connectionStringBuilder.Verbosity.ToString());
+				avo.Put(AL.PropertyKey("Verbosity"), connectionStringBuilder.Verbosity.ToString());
 			}
-			if (!avo.ContainsKey(AL.Md("Views")))
+			if (!avo.ContainsKey(AL.PropertyKey("Views")))
 			{
-				avo.Put(AL.Md("Views"), connectionStringBuilder.Views.ToString());
+				avo.Put(AL.PropertyKey("Views"), connectionStringBuilder.Views.ToString());
 			}
 			// Undocumented properties overwrite unconditionally, unlike the named properties
 			// above.
 			foreach (KeyValuePair<string, string> undocumentedProperty in connectionStringBuilder.UndocumentedProperties)
 			{
-				avo.Put(AL.Md(undocumentedProperty.Key), undocumentedProperty.Value);
+				avo.Put(AL.PropertyKey(undocumentedProperty.Key), undocumentedProperty.Value);
 			}
 		}
 	}
