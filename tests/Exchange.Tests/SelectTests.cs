@@ -53,7 +53,7 @@ namespace Exchange.Tests {
 			if (itemId != null) {
 				input.yh("ItemId", itemId);
 			}
-			AL.OW(inputs, input, true);
+			AL.CopyAttributes(inputs, input, true);
 			OperationContext context = new OperationContext(input);
 			context.Put("connection", connection);
 			context.Put("query", sql == null ? null : SqlParser.Parse(sql));

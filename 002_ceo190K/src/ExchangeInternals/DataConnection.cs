@@ -97,7 +97,7 @@ namespace ceo190K {
 			foreach (KeyValuePair<string, string> property in properties) {
 				input.yc(property.Key, property.Value);
 			}
-			AL.OW(values, input, true);
+			AL.CopyAttributes(values, input, true);
 			OperationContext context = new OperationContext(input);
 			context.Put("connection", this);
 			context.Put("query", query);
@@ -114,7 +114,7 @@ namespace ceo190K {
 			return rows;
 		}
 
-		/// <summary>Takes over the connection properties (names already normalised by AL.Md).</summary>
+		/// <summary>Takes over the connection properties (names already normalised by AL.PropertyKey).</summary>
 		internal void S(OrderedNameMap values) {
 			foreach (string key in values.Keys()) {
 				properties[key] = Convert.ToString(values.Get(key), CultureInfo.InvariantCulture);

@@ -26,7 +26,7 @@ namespace ceo190K {
 			y = (IDataConnection)context.nn("connection");
 			O = (SqlParser)context.nn("query");
 			r = context.qJ();
-			AL.OW(context.qa(), r, true);
+			AL.CopyAttributes(context.qa(), r, true);
 			if (!hasTable || O == null) {
 				return;
 			}
@@ -78,7 +78,7 @@ namespace ceo190K {
 		/// <summary>The ids of the items a FindItem with this restriction returns, joined by commas.</summary>
 		protected internal string x(string table, string filter) {
 			OperationItem request = w.qJ();
-			AL.OW(r, request, true);
+			AL.CopyAttributes(r, request, true);
 			request.yc("foldername", table.ToLower());
 			request.yc("select", "itemid");
 			request.yc("filter", filter ?? "");
@@ -96,7 +96,7 @@ namespace ceo190K {
 		/// <summary>The change key of one item, read with GetItem.</summary>
 		protected internal string j(string table, string itemId) {
 			OperationItem request = w.qJ();
-			AL.OW(r, request, true);
+			AL.CopyAttributes(r, request, true);
 			request.yc("foldername", table.ToLower());
 			request.yc("itemid", itemId);
 			request.yc("select", "ChangeKey");
@@ -115,7 +115,7 @@ namespace ceo190K {
 		/// <summary>The change key of a folder, read with GetFolder.</summary>
 		protected internal string GetFolderChangeKey(string table, string folderId) {
 			OperationItem request = w.qJ();
-			AL.OW(r, request, true);
+			AL.CopyAttributes(r, request, true);
 			request.yc("foldername", table.ToLower());
 			request.yc("folderid", folderId);
 			request.yh("fieldname#", "FolderChangeKey");

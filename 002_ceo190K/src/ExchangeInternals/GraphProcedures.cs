@@ -171,7 +171,7 @@ namespace ceo190K {
 
 		internal static OperationItem Outputs(OperationContext context) {
 			OperationItem outputs = new OperationItem();
-			AL.OW(context.qa(), outputs, true);
+			AL.CopyAttributes(context.qa(), outputs, true);
 			if (AL.IsNullOrEmpty(outputs.nX("scope"))) {
 				outputs.yc("scope", "https://graph.microsoft.com/.default offline_access");
 			}
@@ -226,7 +226,7 @@ namespace ceo190K {
 				throw GraphResources.K("500", "Column {0} is required", "MessageId");
 			}
 			List<object> recipients = new List<object>();
-			foreach (string address in AL.mA(w.nX("ToRecipients"), ";")) {
+			foreach (string address in AL.Split(w.nX("ToRecipients"), ";")) {
 				if (!AL.IsNullOrEmpty(address.Trim())) {
 					recipients.Add(new Dictionary<string, object> { { "emailAddress", new Dictionary<string, object> { { "address", address.Trim() } } } });
 				}

@@ -53,7 +53,7 @@ namespace ceo190K {
 					// A literal list is built with a comma after every entry (GraphSendMailProcedure): the comma before its closing bracket goes.
 					builder.Append(Regex.Replace(value, @",\s*([\]}])\s*$", "$1"));
 				} else {
-					builder.Append("\"").Append(AL.fv(value)).Append("\"");
+					builder.Append("\"").Append(AL.EscapeJson(value)).Append("\"");
 				}
 				return;
 			}
@@ -67,7 +67,7 @@ namespace ceo190K {
 					builder.Append("\n").Append(inner);
 				}
 				if (!array) {
-					builder.Append("\"").Append(AL.fv(child.T())).Append("\":").Append(pretty ? " " : "");
+					builder.Append("\"").Append(AL.EscapeJson(child.T())).Append("\":").Append(pretty ? " " : "");
 				}
 				child.K(inner, builder, pretty);
 			}

@@ -144,7 +144,7 @@ namespace ceo190K {
 			if (pattern == null) {
 				return;
 			}
-			string regex = AL.MJ(pattern);
+			string regex = AL.LikeToRegex(pattern);
 			items.RemoveAll(item => {
 				string v = Field(item, field);
 				return v == null || !LikeMatcher.H(v, regex);
@@ -340,7 +340,7 @@ namespace ceo190K {
 		}
 	}
 
-	/// <summary>Matches text against a regular expression made from a LIKE pattern (AL.MJ), ignoring case.</summary>
+	/// <summary>Matches text against a regular expression made from a LIKE pattern (AL.LikeToRegex), ignoring case.</summary>
 	internal static class LikeMatcher {
 		public static bool H(string text, string regex) {
 			return Regex.IsMatch(text, regex, RegexOptions.IgnoreCase | RegexOptions.Singleline);
@@ -350,7 +350,7 @@ namespace ceo190K {
 	/// <summary>The message of an error, with the messages of its causes.</summary>
 	internal static class ErrorMessages {
 		public static string Y(Exception error) {
-			string message = AL.QK(error);
+			string message = AL.ErrorMessage(error);
 			for (Exception inner = error.InnerException; inner != null; inner = inner.InnerException) {
 				if (!message.Contains(inner.Message)) {
 					message += " " + inner.Message;

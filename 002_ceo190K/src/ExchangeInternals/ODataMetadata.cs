@@ -176,7 +176,7 @@ namespace ceo190K {
 			}
 			if (!AL.IsNullOrEmpty(input.nX("OAuthRefreshToken")) && !AL.IsNullOrEmpty(input.nX("OAuthAccessTokenUrl"))) {
 				OperationItem grant = new OperationItem();
-				AL.OW(input, grant, true);
+				AL.CopyAttributes(input, grant, true);
 				grant.yc("granttype", "REFRESH");
 				grant.yc("client_id", input.nX("OAuthClientId"));
 				grant.yc("client_secret", input.nX("OAuthClientSecret"));

@@ -34,7 +34,7 @@ namespace ceo190K {
 		protected internal void L(OperationContext context) {
 			dcy = context;
 			w = new OperationItem();
-			AL.OW(context.qa(), w, false);
+			AL.CopyAttributes(context.qa(), w, false);
 			AL.Oh(w, ODataErrorPaths.r, ODataErrorPaths.g);
 			ddd = (ExchangeDataConnection)context.nn("connection");
 			if (!AL.IsNullOrEmpty(ddd.GetConnectionProperty("DateTimeFormat"))) dateTimeFormat = ddd.GetConnectionProperty("DateTimeFormat");

@@ -43,7 +43,7 @@ namespace ceo190K {
 
 		/// <summary>A comma list as its items (trimmed when asked).</summary>
 		public static string[] mm(string list, bool trim) {
-			return OE(list ?? "", trim, ',');
+			return Split(list ?? "", trim, ',');
 		}
 
 		/// <summary>A text with its XML entities read.</summary>

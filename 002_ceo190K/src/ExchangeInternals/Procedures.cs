@@ -80,7 +80,7 @@ namespace ceo190K {
 				return;
 			}
 			string changeKey = U.j();
-			foreach (string itemId in AL.OE(itemIds, true, ',')) {
+			foreach (string itemId in AL.Split(itemIds, true, ',')) {
 				r.yc("itemid", itemId);
 				r.yc("itemchangekey", AL.IsNullOrEmpty(changeKey) ? this.j(base.c, itemId) : changeKey);
 				context.ci(new DeleteItemOperation(), r, this);

@@ -100,7 +100,7 @@ namespace ceo190K {
 		public static int Mr(string value) {
 			return int.Parse(value.Trim(), CultureInfo.InvariantCulture);
 		}
-		public static bool QJ(string value) {
+		public static bool IsDigits(string value) {
 			if (IsNullOrEmpty(value)) {
 				return false;
 			}
@@ -116,11 +116,11 @@ namespace ceo190K {
 			return name == null ? null : name.ToLowerInvariant();
 		}
 		/// <summary>Replaces every occurrence of a text.</summary>
-		public static string Oy(string value, string oldText, string newText) {
+		public static string Replace(string value, string oldText, string newText) {
 			return value.Replace(oldText, newText);
 		}
 		/// <summary>Escapes a value for an XML attribute.</summary>
-		public static string fl(string value) {
+		public static string EscapeXml(string value) {
 			return System.Security.SecurityElement.Escape(value ?? "");
 		}
 		/// <summary>The output name of a column: its name, empty when there is none.</summary>
@@ -136,11 +136,11 @@ namespace ceo190K {
 			return string.Format(CultureInfo.InvariantCulture, format, args);
 		}
 		/// <summary>The message of an error.</summary>
-		public static string QK(Exception error) {
+		public static string ErrorMessage(Exception error) {
 			return error == null ? "" : error.Message;
 		}
 		/// <summary>Splits on one char, each part trimmed (empty parts kept).</summary>
-		public static string[] mt(string value, char separator) {
+		public static string[] SplitTrimmed(string value, char separator) {
 			string[] parts = (value ?? "").Split(separator);
 			for (int i = 0; i < parts.Length; i++) {
 				parts[i] = parts[i].Trim();
@@ -151,7 +151,7 @@ namespace ceo190K {
 		/// Whether a LIKE pattern holds a wildcard ('%' or '_' not escaped by '\'); when it holds
 		/// none, builder (when given) is set to the plain name the pattern stands for.
 		/// </summary>
-		public static bool WW(string pattern, TextBuilder builder) {
+		public static bool HasWildcard(string pattern, TextBuilder builder) {
 			StringBuilder plain = new StringBuilder();
 			bool wildcard = false;
 			string text = pattern ?? "";
@@ -171,7 +171,7 @@ namespace ceo190K {
 			return wildcard;
 		}
 		/// <summary>The regular expression of a LIKE pattern: '%' any text, '_' one char, '\' escapes.</summary>
-		public static string MJ(string pattern) {
+		public static string LikeToRegex(string pattern) {
 			StringBuilder regex = new StringBuilder("^");
 			string text = pattern ?? "";
 			for (int i = 0; i < text.Length; i++) {
@@ -189,7 +189,7 @@ namespace ceo190K {
 			return regex.Append('$').ToString();
 		}
 		/// <summary>Text escaped for a JSON string: quote, backslash and control characters.</summary>
-		public static string fv(string value) {
+		public static string EscapeJson(string value) {
 			StringBuilder escaped = new StringBuilder();
 			foreach (char c in value ?? "") {
 				if (c == '"' || c == '\\') {
@@ -203,10 +203,10 @@ namespace ceo190K {
 			return escaped.ToString();
 		}
 		/// <summary>Splits on one char; with trim set each part is trimmed and empty parts are dropped.</summary>
-		public static string[] OE(string value, bool trim, char separator) {
-			return OR(value, trim, separator.ToString());
+		public static string[] Split(string value, bool trim, char separator) {
+			return Split(value, trim, separator.ToString());
 		}
-		public static string[] OR(string value, bool trim, string separator) {
+		public static string[] Split(string value, bool trim, string separator) {
 			if (value == null) {
 				return new string[0];
 			}
@@ -223,29 +223,29 @@ namespace ceo190K {
 			}
 			return kept.ToArray();
 		}
-		public static string[] mA(string value, string separator) {
-			return OR(value, false, separator);
+		public static string[] Split(string value, string separator) {
+			return Split(value, false, separator);
 		}
-		public static bool Mf(string path) {
+		public static bool FileExists(string path) {
 			return File.Exists(path);
 		}
-		public static byte[] fz(string base64) {
+		public static byte[] FromBase64(string base64) {
 			return Convert.FromBase64String(base64 ?? "");
 		}
 		public static void k(OperationContext context, byte[] data, string path) {
 			File.WriteAllBytes(path, data);
 		}
 		/// <summary>Whether this runs on macOS, where requests go through the platform's HTTP client.</summary>
-		public static bool x() {
+		public static bool IsMacOS() {
 			return Environment.OSVersion.Platform == PlatformID.MacOSX
 				|| (Environment.OSVersion.Platform == PlatformID.Unix && Directory.Exists("/System/Library/CoreServices"));
 		}
 		/// <summary>Marks the context's input so that its requests use the platform HTTP client.</summary>
-		public static void mz(OperationContext context, object options) {
+		public static void UsePlatformHttpClient(OperationContext context, object options) {
 			context.qa().yh("UsePlatformHTTPClient", "true");
 		}
 		/// <summary>Copies every attribute of one item into another; overwrite replaces values already there.</summary>
-		public static void OW(OperationItem source, OperationItem target, bool overwrite) {
+		public static void CopyAttributes(OperationItem source, OperationItem target, bool overwrite) {
 			foreach (string name in source.nO()) {
 				if (overwrite || IsNullOrEmpty(target.nX(name))) {
 					target.yc(name, source.nX(name));

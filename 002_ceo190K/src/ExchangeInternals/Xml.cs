@@ -103,7 +103,7 @@ namespace ceo190K {
 						values.Add(node.OuterXml);
 					}
 					else if (kind == 2) {
-						values.Add(Encoding.UTF8.GetString(AL.fz(node.InnerText.Trim())));
+						values.Add(Encoding.UTF8.GetString(AL.FromBase64(node.InnerText.Trim())));
 					}
 					else {
 						string text = node is XmlAttribute ? node.Value : node.InnerText;

@@ -12,9 +12,9 @@ namespace ceo190K {
 			string response, contentType;
 			SimpleList < OperationItem > records;
 			string folderIdPath;
-			bool flag = !AL.x();
+			bool flag = !AL.IsMacOS();
 			if ( !flag ) {
-				AL.mz( O, null );
+				AL.UsePlatformHttpClient( O, null );
 				m.xT( "UsePlatformHTTPClient=true" );
 			}
 			folderName = O.nU( "foldername" );
@@ -213,9 +213,9 @@ namespace ceo190K {
 			HttpExchange request;
 			string response, contentType, itemIdPath;
 			SimpleList < OperationItem > records;
-			bool flag = !AL.x();
+			bool flag = !AL.IsMacOS();
 			if ( !flag ) {
-				AL.mz( O, null );
+				AL.UsePlatformHttpClient( O, null );
 				m.xT( "UsePlatformHTTPClient=true" );
 			}
 			folderName = O.nU( "foldername" );
@@ -481,9 +481,9 @@ namespace ceo190K {
 			HttpExchange request;
 			string response;
 			SimpleList < OperationItem > records;
-			bool flag = !AL.x();
+			bool flag = !AL.IsMacOS();
 			if ( !flag ) {
-				AL.mz( input, null );
+				AL.UsePlatformHttpClient( input, null );
 				m.xT( "UsePlatformHTTPClient=true" );
 			}
 			// The delete type defaults to HardDelete when none is given.

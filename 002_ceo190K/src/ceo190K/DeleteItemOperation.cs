@@ -6,8 +6,8 @@ namespace ceo190K {
             parser.o("ews");
             OrderedNameMap mappings = new OrderedNameMap();
             this.H();
-            if (AL.x()) {
-                AL.mz(context, null);
+            if (AL.IsMacOS()) {
+                AL.UsePlatformHttpClient(context, null);
                 m.xT("UsePlatformHTTPClient=true");
             }
             string deleteType = AL.DefaultIfEmpty(O.nU("deletetype"), "HardDelete");

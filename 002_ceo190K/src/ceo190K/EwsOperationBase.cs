@@ -53,7 +53,7 @@ namespace ceo190K
             {
                 String availfolders = "";
                 availfolders = this.IsNewerThanExchange2010(MasterCategory) ? "calendar,contacts,deleteditems,drafts,inbox,journal,notes,outbox,sentitems,tasks,msgfolderroot,root,junkemail,searchfolders,voicemail,recoverableitemsroot,recoverableitemsdeletions,recoverableitemsversions,recoverableitemspurges,archiveroot,archivemsgfolderroot,archivedeleteditems,archiveinbox,archiverecoverableitemsroot,archiverecoverableitemsdeletions,archiverecoverableitemsversions,archiverecoverableitemspurges,syncissues,conflicts,localfailures,serverfailures,recipientcache,quickcontacts,conversationhistory,todosearch,mycontacts,directory,imcontactlist,peopleconnect,favorites,publicfoldersroot,adminauditlogs" : "calendar,contacts,deleteditems,drafts,inbox,journal,notes,outbox,sentitems,tasks,msgfolderroot,root,junkemail,searchfolders,voicemail,recoverableitemsroot,recoverableitemsdeletions,recoverableitemsversions,recoverableitemspurges,archiveroot,archivemsgfolderroot,archivedeleteditems,archiverecoverableitemsroot,archiverecoverableitemsdeletions,archiverecoverableitemsversions,archiverecoverableitemspurges,publicfoldersroot";
-                Object[] navpath = AL.OE(availfolders, false, ',');
+                Object[] navpath = AL.Split(availfolders, false, ',');
                 for (int i = 0; i < navpath.Length; i++)
                 {
                     String k = (String)navpath[i];
@@ -65,7 +65,7 @@ namespace ceo190K
                     {
                         /// Changes for empty shared mailboxes. The calendar folder can be selected for empty shared mailboxes,
                         /// so it is used when the folder is in the list of folders and a shared mailbox email is set.
-                        String[] selectedfolders = AL.OE(vsrq, false, ',');
+                        String[] selectedfolders = AL.Split(vsrq, false, ',');
                         for (int j = 0; j < selectedfolders.Length; j++)
                         {
                             String i2 = (String)selectedfolders[j];
@@ -88,7 +88,7 @@ namespace ceo190K
             else
             {
                 /// Output for FIND REQUEST for non 'DistinguishedFolderId Id'
-                Object[] navpath = AL.OE(vsrq, false, ',');
+                Object[] navpath = AL.Split(vsrq, false, ',');
                 for (int k = 0; k < navpath.Length; k++)
                 {
                     String newp = (String)navpath[k];

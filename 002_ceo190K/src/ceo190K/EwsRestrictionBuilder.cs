@@ -659,7 +659,7 @@ namespace ceo190K
 														"\" />"
 													}));
 												}
-												output.Append("<t:Constant Value=\"" + AL.fl(value) + "\" />");
+												output.Append("<t:Constant Value=\"" + AL.EscapeXml(value) + "\" />");
 												output.Append("</t:" + text2 + ">");
 											}
 										}
@@ -691,7 +691,7 @@ namespace ceo190K
 														"\" />"
 													}));
 												}
-												output.Append("<t:FieldURIOrConstant><t:Constant Value=\"" + AL.fl(value) + "\" /></t:FieldURIOrConstant>");
+												output.Append("<t:FieldURIOrConstant><t:Constant Value=\"" + AL.EscapeXml(value) + "\" /></t:FieldURIOrConstant>");
 												output.Append("</t:" + text2 + ">");
 											}
 										}
@@ -778,7 +778,7 @@ namespace ceo190K
 			string text = "";
 			if (!columnName.Equals("itemid"))
 			{
-				string[] array = AL.OR(values, true, "||");
+				string[] array = AL.Split(values, true, "||");
 				for (int i = 0; i < array.Length; i = i + 1)
 				{
 					if (i < array.Length - 1)
@@ -803,7 +803,7 @@ namespace ceo190K
 							"\" />"
 						});
 					}
-					text = text + "<t:FieldURIOrConstant><t:Constant Value=\"" + AL.fl(array[i]) + "\" /></t:FieldURIOrConstant>";
+					text = text + "<t:FieldURIOrConstant><t:Constant Value=\"" + AL.EscapeXml(array[i]) + "\" /></t:FieldURIOrConstant>";
 					text += "</t:IsEqualTo>";
 				}
 				for (int j = 0; j < array.Length - 1; j = j + 1)

@@ -144,7 +144,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
       val_xpath=AL.IsNullOrEmpty(val_xpath)?ExchangeProcedureBase.N(base.c)+"/"+val_column:val_xpath;
       
       //build the partial response depending upon the xpath
-			if(!select.Equals("*")&&ExchangeProcedureBase.m(AL.OE(select.ToLower(),true,','),val_column.ToLower())<=-1){
+			if(!select.Equals("*")&&ExchangeProcedureBase.m(AL.Split(select.ToLower(),true,','),val_column.ToLower())<=-1){
 				continue;
 			}
 			
@@ -169,7 +169,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 			  // gets a type prefix in its name, for example
 			  // "WeeklyRecurrence_Recurrence_Interval"; other columns keep their name on every
 			  // copy.
-			  string[] rec_types=AL.mA(recurrenceTypes,",");//we do this seperately because the rec type is determined from a set of column names, and can grow and shrink
+			  string[] rec_types=AL.Split(recurrenceTypes,",");//we do this seperately because the rec type is determined from a set of column names, and can grow and shrink
 			  foreach(string recType in rec_types){
 		      if(AL.EqualsIgnoreCase(val_column,"Recurrence_Interval")){
             r.yh("fieldname#",recType+"_"+val_column);
@@ -185,7 +185,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
               
 				}
 			}else if(val_xpath.IndexOf("{rec_dur}")>-1){//special case that returns multiple columns for one recType has been passed
-			  string[] rec_durs=AL.mA(recurrenceDurations,",");//we do this seperately because the rec type is determined from a set of column names, and can grow and shrink
+			  string[] rec_durs=AL.Split(recurrenceDurations,",");//we do this seperately because the rec type is determined from a set of column names, and can grow and shrink
 			  foreach(string recDur in rec_durs){
 		      if(AL.EqualsIgnoreCase(val_column,"Recurrence_StartDate")){
             r.yh("fieldname#",recDur+"_"+val_column);
@@ -241,7 +241,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     if(!AL.IsNullOrEmpty(context.nU("rows@next"))){
       // rows@next has the form "total|rowIndex|includesLast[|page]". It is produced by u() or L()
       // on the previous pass and drives the resume here.
-      string[] next=AL.OE(context.nU("rows@next"),false,'|');
+      string[] next=AL.Split(context.nU("rows@next"),false,'|');
       nextpage=AL.ParseInt(next[0], -1);
       
       //do not allow the next page to exceed the limit specified
@@ -504,12 +504,12 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
       //this is a collection
 		  string keyValue=response.Q(name);
       name=name.Replace("@key","");
-      if(AL.QJ(StringHelpers.Substring(name,name.LastIndexOf('_')).Replace("_",""))){
+      if(AL.IsDigits(StringHelpers.Substring(name,name.LastIndexOf('_')).Replace("_",""))){
 		    name=StringHelpers.Substring(name,0,name.LastIndexOf("_"));
       }
       //cut off the tags suffix and save the remaining string - convert to a base index
       int rows = 0;
-      if(AL.QJ(StringHelpers.Substring(keyValue,keyValue.Length - 1))){
+      if(AL.IsDigits(StringHelpers.Substring(keyValue,keyValue.Length - 1))){
         rows=AL.ParseInt(StringHelpers.Substring(keyValue,keyValue.Length-1),0) - 1;
       }
       
@@ -520,7 +520,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
       string parentKey=response.Q(StringHelpers.Substring(name,0, name.LastIndexOf('_'))+"@key").ToLower();
       //get the base index
       string baseName=StringHelpers.Substring(name,0, name.LastIndexOf("_"));
-      if(AL.QJ(StringHelpers.Substring(baseName,baseName.LastIndexOf('_')).Replace("_",""))){
+      if(AL.IsDigits(StringHelpers.Substring(baseName,baseName.LastIndexOf('_')).Replace("_",""))){
         baseName=StringHelpers.Substring(baseName,0,baseName.LastIndexOf('_'));
       } 
      
@@ -543,7 +543,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     if(name.Contains("@key") && xpathIndex.ContainsValue(response.Q(name).ToLower())){
       name=name.Replace("@key","");    
       int index=0;
-      if(AL.QJ(StringHelpers.Substring(name,name.LastIndexOf('_')).Replace("_",""))){
+      if(AL.IsDigits(StringHelpers.Substring(name,name.LastIndexOf('_')).Replace("_",""))){
         index=AL.ParseInt(StringHelpers.Substring(name,name.LastIndexOf('_')).Replace("_",""),0);
 		    name=StringHelpers.Substring(name,0,name.LastIndexOf("_"));
       }
@@ -575,7 +575,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
   /// </summary>
   private string FindItemIds(){
     OperationItem request=context.qJ();
-    AL.OW(r, request,false);//we must specify a selection list
+    AL.CopyAttributes(r, request,false);//we must specify a selection list
     request.yh("select", "itemid");
 		OperationItem[] results=context.Ug(new FindItemOperation(),request);
     

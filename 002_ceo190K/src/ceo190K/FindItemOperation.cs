@@ -30,8 +30,8 @@ namespace ceo190K  {
 			string response, contentType;
 
 			// Use the platform HTTP client
-			if (AL.x()) {
-				AL.mz(O, null);
+			if (AL.IsMacOS()) {
+				AL.UsePlatformHttpClient(O, null);
 				m.xT("UsePlatformHTTPClient=true");
 			}
 			

@@ -30,8 +30,8 @@ namespace ceo190K  {
 			string response, contentType;
 
 			// Use the platform HTTP client
-			if (AL.x()) {
-				AL.mz(input, null);
+			if (AL.IsMacOS()) {
+				AL.UsePlatformHttpClient(input, null);
 				m.xT("UsePlatformHTTPClient=true");
 			}
 			
@@ -42,7 +42,7 @@ namespace ceo190K  {
 			// Commas are used as the separator whenever one is present; otherwise the list is
 			// split on semicolons.
 			separator = attachmentIds.Contains(",") ? "," : ";";
-			ids = AL.OR(attachmentIds, false, separator); // Split the attachment IDs into an array
+			ids = AL.Split(attachmentIds, false, separator); // Split the attachment IDs into an array
 			foreach (String id in ids) {
 				idXml = idXml + "<t:AttachmentId Id=\"" + id + "\"/>\r\n";
 			}
@@ -112,7 +112,7 @@ namespace ceo190K  {
 						string fileName = GetLeafName(parser.Y().Get(index).nX("ews:name"));
 						
 						// Don't overwrite attachments when Overwrite false and file already exists
-						if (!overwrite && AL.Mf(folder + fileName)) {
+						if (!overwrite && AL.FileExists(folder + fileName)) {
 							int dot = fileName.LastIndexOf(".");
 							if (dot < 0) {
 								dot = fileName.Length;
@@ -121,14 +121,14 @@ namespace ceo190K  {
 							string extension = StringHelpers.Substring(fileName, dot);
 							int counter = 1;
 							string candidate = baseName + "(" + counter + ")" + extension;
-							while (AL.Mf(folder + candidate) == true) {
+							while (AL.FileExists(folder + candidate) == true) {
 								counter++;
 								candidate = baseName + "(" + counter + ")" + extension;
 							}
 							fileName = candidate;
 						}
 						// The content is decoded before it is written.
-						AL.k(input, AL.fz(parser.Y().Get(index).nX("ews:content")), folder + fileName);
+						AL.k(input, AL.FromBase64(parser.Y().Get(index).nX("ews:content")), folder + fileName);
 					}
 				}
 			}

@@ -27,8 +27,8 @@ namespace ceo190K  {
 			string contentType, response;
 
 			// Use the platform HTTP client
-			if (AL.x()) {
-				AL.mz(input, null);
+			if (AL.IsMacOS()) {
+				AL.UsePlatformHttpClient(input, null);
 				m.xT("UsePlatformHTTPClient=true");
 			}
 			

@@ -28,11 +28,11 @@ namespace ceo190K
          string AdditionalProperties = "";
          bool notCalendarErrorr = false;
 
-         // When AL.x() holds, the box is passed to AL.mz first and the connection is told to use
+         // When AL.IsMacOS() holds, the box is passed to AL.UsePlatformHttpClient first and the connection is told to use
          // the platform HTTP client, before any request is built.
-         if (AL.x())
+         if (AL.IsMacOS())
          {
-            AL.mz(O, null);
+            AL.UsePlatformHttpClient(O, null);
             m.xT("UsePlatformHTTPClient=true");
          }
 
@@ -211,14 +211,14 @@ namespace ceo190K
                 string fieldKey = O.Un("fieldindex", f_count);
                 string fieldOtherXPath = "";
 
-                // Field names whose last character passes AL.QJ are emitted only when the response
+                // Field names whose last character passes AL.IsDigits are emitted only when the response
                 // holds a matching Entry Key. Each match gets the next positional index, so with
                 // two matching fields the xpaths end in "[0]" and then "[1]".
-                if (AL.QJ(StringHelpers.Substring(fieldName, fieldName.Length - 1)))
+                if (AL.IsDigits(StringHelpers.Substring(fieldName, fieldName.Length - 1)))
                 {
                   if (fullResponse.Contains("Entry Key=\"" + fieldName + "\""))
                   {
-                     fieldOtherXPath = AL.mA(O.Un("fieldotherxpath", f_count), "[")[0] + "[" + charCount + "]";
+                     fieldOtherXPath = AL.Split(O.Un("fieldotherxpath", f_count), "[")[0] + "[" + charCount + "]";
                      charCount++;
                   }
                   else
@@ -340,7 +340,7 @@ namespace ceo190K
          string Result = "";
          if (!AL.IsNullOrEmpty(Id))
          {
-            string[] ItemIds = AL.OE(Id.Replace("(","").Replace(")", "").Replace("'", ""), true, ',');
+            string[] ItemIds = AL.Split(Id.Replace("(","").Replace(")", "").Replace("'", ""), true, ',');
 
             for (int i = 0; i < ItemIds.Length; i++)
             {

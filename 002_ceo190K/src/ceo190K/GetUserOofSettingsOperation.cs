@@ -23,9 +23,9 @@ namespace ceo190K
             // set up variables
 
 
-            if (AL.x())
+            if (AL.IsMacOS())
             {
-                AL.mz(mirorelBox, null);
+                AL.UsePlatformHttpClient(mirorelBox, null);
                 m.xT("UsePlatformHTTPClient=true");
             }
 

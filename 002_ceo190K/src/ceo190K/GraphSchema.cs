@@ -267,8 +267,8 @@ namespace ceo190K {
         if (cols.Size() == 1) {
           string v = cols.Get(0).IsValueNull() ? "" : cols.Get(0).GetValueExpr().Evaluate().GetValueAsString("");
           if (AL.IsNullOrEmpty(v) == false) {
-            result = AL.Oy(i.GetExtraInfo("other:ExpansionUrl"), "{" + djw.GetColumnName() + "}", v);
-            result = AL.Oy(result, "/" + dju.ToLower(), "");
+            result = AL.Replace(i.GetExtraInfo("other:ExpansionUrl"), "{" + djw.GetColumnName() + "}", v);
+            result = AL.Replace(result, "/" + dju.ToLower(), "");
           }
         }
       }
@@ -532,7 +532,7 @@ namespace ceo190K {
 
         if (RequiresDependency(columnInfo, statement)) {
           DependencyFilterDataAccess.TableDependency qm = new DependencyFilterDataAccess.TableDependency(columnInfo.GetColumnName(),
-                      AL.mt(columnInfo.GetExtraInfo("References"), '.')[0], "Id");
+                      AL.SplitTrimmed(columnInfo.GetExtraInfo("References"), '.')[0], "Id");
           Q(qm);
           result.Add(qm);
           dependencyAdded = true;
@@ -719,7 +719,7 @@ namespace ceo190K {
 
                     splitQueries.Add(new EvdeFen.Sql.SQLQuery(sqlp, 1));
                   } catch (System.Exception ex) {
-                    throw new OperationException("", AL.QK(ex));
+                    throw new OperationException("", AL.ErrorMessage(ex));
                   }
                 }
               }
@@ -739,7 +739,7 @@ namespace ceo190K {
       try {
         goi.Modify(parser);
       } catch (System.Exception ey) {
-        throw new OperationException("", AL.QK(ey));
+        throw new OperationException("", AL.ErrorMessage(ey));
       }
     }
   }

@@ -53,7 +53,7 @@ namespace ceo190K
                     fe = !fin[i].Equals("ToRecipients");
                     if (!fe)
                     {
-                        String[] arr = AL.mA(w.nX(fin[i]), ";");
+                        String[] arr = AL.Split(w.nX(fin[i]), ";");
                         val = "[";
                         foreach (String s in arr)
                         {
@@ -72,14 +72,14 @@ namespace ceo190K
             fe = AL.IsNullOrEmpty(AttachmentsJSONv);
             if (!fe)
             {
-                String[] arrV = AL.mA(AttachmentsJSONv, ";");
+                String[] arrV = AL.Split(AttachmentsJSONv, ";");
                 String attJSON = "[";
                 foreach (String s in arrV)
                 {
                     fe = AL.IsNullOrEmpty(s);
                     if (!fe)
                     {
-                        String[] arrA = AL.mA(s, ",");
+                        String[] arrA = AL.Split(s, ",");
                         attJSON = attJSON + "{ \"@odata.type\": \"#Microsoft.OutlookServices.FileAttachment\", \"Name\": \"" + arrA[0] + "\", \"ContentBytes\": \"";
                         fe = !arrA[1].StartsWith("@");
                         if (!fe)

@@ -16,11 +16,11 @@ namespace ceo190K {
 			this.A(context);
 		}
 		protected override void ct(OperationContext context) {
-			bool check = !AL.x();
+			bool check = !AL.IsMacOS();
 			if (!check) {
 				string[] names = new string[1];
 				names[0] = "localfile";
-				AL.mz(context, names);
+				AL.UsePlatformHttpClient(context, names);
 			}
 
 			this.u = context;

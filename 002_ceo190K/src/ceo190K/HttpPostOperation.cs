@@ -19,9 +19,9 @@ namespace ceo190K {
 		}
 		protected override void ct(OperationContext context) {
 			string method = context.nU("method");
-			bool check = !AL.tL(method, "POST") || !AL.x();
+			bool check = !AL.tL(method, "POST") || !AL.IsMacOS();
 			if (!check) {
-				AL.mz(context, null);
+				AL.UsePlatformHttpClient(context, null);
 			}
 
 			this.u = context;

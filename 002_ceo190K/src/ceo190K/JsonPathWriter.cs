@@ -38,7 +38,7 @@ namespace ceo190K
 			try {
 				// The xpath is split on '/', and empty segments such as the leading one are
 				// skipped below.
-				string[] parts = AL.OE(xpath, false, '/');
+				string[] parts = AL.Split(xpath, false, '/');
 				string text = value;
 				if (!AL.IsNullOrEmpty(text)) {
 					if (type == JsonNode.F) text = this.EncodeValue(value);
@@ -291,7 +291,7 @@ namespace ceo190K
 				if (value == null) encoded = value;
 				else
 				if (a) {
-					encoded = AL.fv(value);
+					encoded = AL.EscapeJson(value);
 				} else encoded = value;
 				
 				return encoded;

@@ -357,7 +357,7 @@ namespace ceo190K {
 				// When the check on the pattern holds, null is passed down so the connection
 				// returns everything. The row methods then narrow the result by the pattern
 				// themselves. Otherwise the text gathered in buffer is used as an exact name.
-				schemaName = AL.WW(this.schemaPattern, buffer) ? null : buffer.ToString();
+				schemaName = AL.HasWildcard(this.schemaPattern, buffer) ? null : buffer.ToString();
 			}
 
 			condition = this.tablePattern == null;
@@ -367,7 +367,7 @@ namespace ceo190K {
 			}
 			else
 			{
-				tableName = AL.WW(this.tablePattern, buffer) ? null : buffer.ToString();
+				tableName = AL.HasWildcard(this.tablePattern, buffer) ? null : buffer.ToString();
 			}
 
 			condition = this.columnPattern == null;
@@ -377,7 +377,7 @@ namespace ceo190K {
 			}
 			else
 			{
-				columnName = AL.WW(this.columnPattern, buffer) ? null : buffer.ToString();
+				columnName = AL.HasWildcard(this.columnPattern, buffer) ? null : buffer.ToString();
 			}
 
 			object criteriaValue = select.GetCriteria() == null ? null : select.GetCriteria().Evaluate();
@@ -460,7 +460,7 @@ namespace ceo190K {
 													string procedureName = this.GetCriteriaValue(select, "ProcedureName", parameters);
 													string procedureType = this.GetCriteriaValue(select, "ProcedureType", parameters);
 													this.procedurePattern = procedureName;
-													procedureName = AL.WW(this.procedurePattern, buffer) ? null : buffer.ToString();
+													procedureName = AL.HasWildcard(this.procedurePattern, buffer) ? null : buffer.ToString();
 													rows = this.GetProcedureRows(catalogName, schemaName, procedureName, procedureType);
 												}
 												else
@@ -473,7 +473,7 @@ namespace ceo190K {
 														string procedureName = this.GetCriteriaValue(select, "ProcedureName", parameters);
 														string parameterName = this.GetCriteriaValue(select, "ColumnName", parameters);
 														this.procedurePattern = procedureName;
-														procedureName = AL.WW(this.procedurePattern, buffer) ? null : buffer.ToString();
+														procedureName = AL.HasWildcard(this.procedurePattern, buffer) ? null : buffer.ToString();
 														rows = this.GetProcedureParameterRows(catalogName, schemaName, procedureName, parameterName);
 													}
 													else
@@ -665,7 +665,7 @@ namespace ceo190K {
 			}
 			catch (System.Exception ex)
 			{
-				throw new OperationException("GetSchemas", AL.QK(ex), ex);
+				throw new OperationException("GetSchemas", AL.ErrorMessage(ex), ex);
 			}
 
 			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
@@ -699,7 +699,7 @@ namespace ceo190K {
 			}
 			catch (System.Exception ex)
 			{
-				throw new OperationException("GetCatalogs", AL.QK(ex), ex);
+				throw new OperationException("GetCatalogs", AL.ErrorMessage(ex), ex);
 			}
 
 			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
@@ -739,18 +739,18 @@ namespace ceo190K {
 			}
 			catch (System.Exception ex)
 			{
-				throw new OperationException("", AL.QK(ex), ex);
+				throw new OperationException("", AL.ErrorMessage(ex), ex);
 			}
 
 			// The pattern filter runs only when a pattern was given and the same check holds that
 			// made ExecuteQuery pass a null name. That way, an unfiltered fetch is always narrowed
 			// here.
-			condition = !AL.WW(this.schemaPattern, null) || this.schemaPattern == null;
+			condition = !AL.HasWildcard(this.schemaPattern, null) || this.schemaPattern == null;
 			if (!condition)
 			{
 				tables.j(5, this.schemaPattern, "SchemaName");
 			}
-			condition = !AL.WW(this.tablePattern, null) || this.tablePattern == null;
+			condition = !AL.HasWildcard(this.tablePattern, null) || this.tablePattern == null;
 			if (!condition)
 			{
 				tables.j(5, this.tablePattern, "TableName");
@@ -926,12 +926,12 @@ namespace ceo190K {
 			IndexListing indexes = null;
 			indexes = this.dataConnection.mg(catalog, schema, table);
 			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
-			bool condition = !AL.WW(this.schemaPattern, null) || this.schemaPattern == null;
+			bool condition = !AL.HasWildcard(this.schemaPattern, null) || this.schemaPattern == null;
 			if (!condition)
 			{
 				indexes.j(5, this.schemaPattern, "SchemaName");
 			}
-			condition = !AL.WW(this.tablePattern, null) || this.tablePattern == null;
+			condition = !AL.HasWildcard(this.tablePattern, null) || this.tablePattern == null;
 			if (!condition)
 			{
 				indexes.j(5, this.tablePattern, "TableName");
@@ -959,12 +959,12 @@ namespace ceo190K {
 		{
 			TableListing views = this.dataConnection.r(catalog, schema, table);
 			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
-			bool condition = !AL.WW(this.schemaPattern, null) || this.schemaPattern == null;
+			bool condition = !AL.HasWildcard(this.schemaPattern, null) || this.schemaPattern == null;
 			if (!condition)
 			{
 				views.j(5, this.schemaPattern, "SchemaName");
 			}
-			condition = !AL.WW(this.tablePattern, null) || this.tablePattern == null;
+			condition = !AL.HasWildcard(this.tablePattern, null) || this.tablePattern == null;
 			if (!condition)
 			{
 				views.j(5, this.tablePattern, "TableName");
@@ -995,12 +995,12 @@ namespace ceo190K {
 		private SimpleList<OperationItem> GetTablesViewsRows(string catalog, string schema, string table)
 		{
 			TableListing tables = this.dataConnection.g(catalog, schema, table, false);
-			bool condition = !AL.WW(this.schemaPattern, null) || this.schemaPattern == null;
+			bool condition = !AL.HasWildcard(this.schemaPattern, null) || this.schemaPattern == null;
 			if (!condition)
 			{
 				tables.j(5, this.schemaPattern, "SchemaName");
 			}
-			condition = !AL.WW(this.tablePattern, null) || this.tablePattern == null;
+			condition = !AL.HasWildcard(this.tablePattern, null) || this.tablePattern == null;
 			if (!condition)
 			{
 				tables.j(5, this.tablePattern, "TableName");
@@ -1108,17 +1108,17 @@ namespace ceo190K {
 					this.dataConnection.ek(ErrorMessages.Y(ex), 1);
 				}
 			}
-			condition = !AL.WW(this.schemaPattern, null) || this.schemaPattern == null;
+			condition = !AL.HasWildcard(this.schemaPattern, null) || this.schemaPattern == null;
 			if (!condition)
 			{
 				columns.j(5, this.schemaPattern, "SchemaName");
 			}
-			condition = !AL.WW(this.tablePattern, null) || this.tablePattern == null;
+			condition = !AL.HasWildcard(this.tablePattern, null) || this.tablePattern == null;
 			if (!condition)
 			{
 				columns.j(5, this.tablePattern, "TableName");
 			}
-			condition = !AL.WW(this.columnPattern, null) || this.columnPattern == null;
+			condition = !AL.HasWildcard(this.columnPattern, null) || this.columnPattern == null;
 			if (!condition)
 			{
 				columns.j(5, this.columnPattern, "ColumnName");
@@ -1325,12 +1325,12 @@ namespace ceo190K {
 			ProcedureListing procedures = this.dataConnection.a(catalog, schema, procedure, false);
 			// The schema pattern read at the start of ExecuteQuery still applies here.
 			// ProcedureName is read without pattern matching and then treated as the pattern.
-			bool condition = !AL.WW(this.schemaPattern, null) || this.schemaPattern == null;
+			bool condition = !AL.HasWildcard(this.schemaPattern, null) || this.schemaPattern == null;
 			if (!condition)
 			{
 				procedures.j(5, this.schemaPattern, "SchemaName");
 			}
-			condition = !AL.WW(this.procedurePattern, null) || this.procedurePattern == null;
+			condition = !AL.HasWildcard(this.procedurePattern, null) || this.procedurePattern == null;
 			if (!condition)
 			{
 				procedures.j(5, this.procedurePattern, "ProcedureName");
@@ -1358,17 +1358,17 @@ namespace ceo190K {
 		private SimpleList<OperationItem> GetProcedureParameterRows(string catalog, string schema, string procedure, string parameterName)
 		{
 			ProcedureParameterListing procedureParameters = this.dataConnection.ml(catalog, schema, procedure);
-			bool condition = !AL.WW(this.schemaPattern, null) || this.schemaPattern == null;
+			bool condition = !AL.HasWildcard(this.schemaPattern, null) || this.schemaPattern == null;
 			if (!condition)
 			{
 				procedureParameters.j(5, this.schemaPattern, "SchemaName");
 			}
-			condition = !AL.WW(this.procedurePattern, null) || this.procedurePattern == null;
+			condition = !AL.HasWildcard(this.procedurePattern, null) || this.procedurePattern == null;
 			if (!condition)
 			{
 				procedureParameters.j(5, this.procedurePattern, "ProcedureName");
 			}
-			condition = !AL.WW(this.columnPattern, null) || this.columnPattern == null;
+			condition = !AL.HasWildcard(this.columnPattern, null) || this.columnPattern == null;
 			if (!condition)
 			{
 				procedureParameters.j(5, this.columnPattern, "ColumnName");
@@ -2019,7 +2019,7 @@ namespace ceo190K {
 					}
 					catch (System.Exception ex)
 					{
-						throw new OperationException("", AL.QK(ex), ex);
+						throw new OperationException("", AL.ErrorMessage(ex), ex);
 					}
 				}
 				return extraColumns;
@@ -2094,7 +2094,7 @@ namespace ceo190K {
 					condition = StringHelpers.EqualsIgnoreCase(op, "LIKE");
 					if (condition)
 					{
-						matched = LikeMatcher.H(cell, AL.MJ(value));
+						matched = LikeMatcher.H(cell, AL.LikeToRegex(value));
 					}
 					else
 					{
@@ -2384,7 +2384,7 @@ namespace ceo190K {
 			else
 			{
 				TextBuilder joined = new TextBuilder();
-				string[] items = AL.mt(functions, ',');
+				string[] items = AL.SplitTrimmed(functions, ',');
 				foreach (string item in items)
 				{
 					string name = item.Trim();
@@ -2409,7 +2409,7 @@ namespace ceo190K {
 			else
 			{
 				TextBuilder joined = new TextBuilder();
-				string[] items = AL.mt(functions, ',');
+				string[] items = AL.SplitTrimmed(functions, ',');
 				foreach (string item in items)
 				{
 					string name = item.Trim();
@@ -2434,7 +2434,7 @@ namespace ceo190K {
 			else
 			{
 				TextBuilder joined = new TextBuilder();
-				string[] items = AL.mt(functions, ',');
+				string[] items = AL.SplitTrimmed(functions, ',');
 				foreach (string item in items)
 				{
 					string name = item.Trim();

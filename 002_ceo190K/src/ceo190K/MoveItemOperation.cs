@@ -32,9 +32,9 @@ namespace ceo190K
          // set up variables
          H();
 
-         if (AL.x())
+         if (AL.IsMacOS())
          {
-            AL.mz(mirorelBox, null);
+            AL.UsePlatformHttpClient(mirorelBox, null);
             m.xT("UsePlatformHTTPClient=true");
          }
          string platform = (O.nU("platform").Equals("Exchange_Online")) ? "Exchange2013_SP1" : O.nU("platform");
@@ -163,7 +163,7 @@ namespace ceo190K
          string FolderID = "";
 
             OperationItem a = mirorelBox.qJ();
-            AL.OW(mirorelBox.qa(), a, false);
+            AL.CopyAttributes(mirorelBox.qa(), a, false);
                a.yh("foldername", a.nX("folderdisplayname"));
          a.yh("select", "DisplayName,FolderId");
          a.yh("fieldname#", "DisplayName");

@@ -150,7 +150,7 @@ namespace ceo190K {
                 if (parseError is OperationException) {
                     throw (OperationException)parseError;
                 }
-                throw new OperationException("xml", AL.QK(parseError));
+                throw new OperationException("xml", AL.ErrorMessage(parseError));
             }
             metadata.I = dga;
             bool sortColumns = AL.ParseBool(dfv.nU("sortcolumns"), true);
@@ -460,10 +460,10 @@ namespace ceo190K {
                     if (!AL.IsNullOrEmpty(nullable)) {
                         parameter.dft = AL.ParseBool(nullable, parameter.dft);
                     }
-                    if (!AL.IsNullOrEmpty(precision) && AL.QJ(precision)) {
+                    if (!AL.IsNullOrEmpty(precision) && AL.IsDigits(precision)) {
                         parameter.T = AL.Mr(precision);
                     }
-                    if (!AL.IsNullOrEmpty(scale) && AL.QJ(scale)) {
+                    if (!AL.IsNullOrEmpty(scale) && AL.IsDigits(scale)) {
                         parameter.B = AL.Mr(scale);
                     }
                     if (!AL.IsNullOrEmpty(srid)) {
@@ -503,10 +503,10 @@ namespace ceo190K {
                         column.e = ODataLiterals.G(B.B("Type"));
                         column.T = AL.ParseBool(B.B("Nullable"), true);
                         column.w = B.B("MaxLength");
-                        if (!AL.IsNullOrEmpty(B.B("Scale")) && AL.QJ(B.B("Scale"))) {
+                        if (!AL.IsNullOrEmpty(B.B("Scale")) && AL.IsDigits(B.B("Scale"))) {
                             column.x = AL.ParseInt(B.B("Scale"), column.x);
                         }
-                        if (!AL.IsNullOrEmpty(B.B("Precision")) && AL.QJ(B.B("Precision"))) {
+                        if (!AL.IsNullOrEmpty(B.B("Precision")) && AL.IsDigits(B.B("Precision"))) {
                             column.U = AL.ParseInt(B.B("Precision"), column.U);
                         }
                         for (int index = 0; index < B.S(); index++) {

@@ -564,7 +564,7 @@ namespace ceo190K {
         /// rabbithole= prefix is removed again so that a plain URL is returned.
         /// </summary>
         private String ResolveRabbitHole(string baseUrl, string link) {
-            String[] parts = AL.OE(link, true, '|');
+            String[] parts = AL.Split(link, true, '|');
             parts[0] = parts[0].Substring(11);
             TextBuilder result = new TextBuilder();
             foreach (String part in parts) {

@@ -74,7 +74,7 @@ namespace ceo190K {
             this.Reference = column.GetReference();
             this.SchemaNamespace = column.GetExtraInfo("other:schemanamespace");
             this.TableName = column.GetTableName();
-            // The boolean flags go through AL.tH with false as the fallback, so each flag is false
+            // The boolean flags go through AL.ParseBool with false as the fallback, so each flag is false
             // unless the stored value converts to true.
             this.IsEnumeration = AL.ParseBool(column.GetExtraInfo("other:isenumeration"), false);
             this.IsKey = column.GetIsKey();

@@ -100,7 +100,7 @@ namespace ceo190K {
 
                     AddVersionHeaders(request);
 
-                    url = AL.Oy(url,"&apos;","'");
+                    url = AL.Replace(url,"&apos;","'");
 
                     string postData = dfv.nU("postdata");
                     if(AL.IsNullOrEmpty(postData)) {
@@ -481,7 +481,7 @@ namespace ceo190K {
 
                     for(int index = 0; index < parts.p(); index++) {
                         string part = AL.QX(parts.T(index));
-                        string[] lines = AL.mA(part,"\r\n");
+                        string[] lines = AL.Split(part,"\r\n");
                         for(int line = 0; line < lines.Length; line++) {
                             if (format.Equals("") &&  lines[line].ToLower().StartsWith("content-type:")) {
                                 if(lines[line].IndexOf("atom") > 0 || lines[line].IndexOf("xml") > 0){
@@ -527,7 +527,7 @@ namespace ceo190K {
 
                     AddVersionHeaders(request);
 
-                    url = AL.Oy(url,"&apos;","'");
+                    url = AL.Replace(url,"&apos;","'");
 
                     string postData = dfv.nU("postdata");
                     if(AL.IsNullOrEmpty(postData)) {
@@ -675,7 +675,7 @@ namespace ceo190K {
                             expand = dfv.nU("expand");
                             if(expand.StartsWith("Inline")) {
                                 expand = StringHelpers.Substring(expand,6,expand.Length);
-                                expand = AL.Oy(expand,",Inline","");
+                                expand = AL.Replace(expand,",Inline","");
                             }
                         }
 
@@ -709,7 +709,7 @@ namespace ceo190K {
                             }
                             if(!AL.IsNullOrEmpty(dfv.nU("select"))) {
                                 if(dfv.nU("select").Length < AL.ParseInt(dfv.nU("maxselectlength"),1000)) {
-                                    query = query + "$select=" + AL.EscapeUrl(AL.Oy(dfv.nU("select")," ","")) + "&";
+                                    query = query + "$select=" + AL.EscapeUrl(AL.Replace(dfv.nU("select")," ","")) + "&";
                                 }
                             }
                             if(!AL.IsNullOrEmpty(dfv.nU("filter"))) {
@@ -721,11 +721,11 @@ namespace ceo190K {
                             }
 
                             if(!AL.IsNullOrEmpty(dfv.nU("skip")) && !count.ToLower().Equals("countonly")) {
-                                query = query + "$skip=" + AL.EscapeUrl(AL.Oy(dfv.nU("skip")," ","")) + "&";
+                                query = query + "$skip=" + AL.EscapeUrl(AL.Replace(dfv.nU("skip")," ","")) + "&";
                             }
 
                             if(!AL.IsNullOrEmpty(dfv.nU("top")) && !count.ToLower().Equals("countonly")) {
-                                query = query + "$top=" + AL.EscapeUrl(AL.Oy(dfv.nU("top")," ","")) + "&";
+                                query = query + "$top=" + AL.EscapeUrl(AL.Replace(dfv.nU("top")," ","")) + "&";
                             }
                         }
 
@@ -782,7 +782,7 @@ namespace ceo190K {
                     try {
                         if(!AL.IsNullOrEmpty(dfv.nU("token")) || !AL.IsNullOrEmpty(dfv.nU("oauthaccesstoken"))) {
                             OperationItem settings = dfv.qJ();
-                            AL.OW(dfv.qa(),settings,false);
+                            AL.CopyAttributes(dfv.qa(),settings,false);
                             OAuthSigner.I(settings);
                             OAuthRequestSettings oauth = OAuthRequestSettings.jk(settings);
                             oauth.jN(dfv);
@@ -822,17 +822,17 @@ namespace ceo190K {
                         }
                     }catch(OperationException ex) {
                         if(http.W() == 404 && "id".Equals(mode)) { 
-                            throw new EntityNotFoundException(AL.QK(ex));
+                            throw new EntityNotFoundException(AL.ErrorMessage(ex));
                         }
                         for(int index = 0; index < dfv.ni("keynotfoundmessage"); index++) {
                             string message = dfv.Un("keynotfoundmessage",index);
-                            if(!AL.IsNullOrEmpty(message) && AL.j(AL.QK(ex),message,true)) {
-                                throw new EntityNotFoundException(AL.QK(ex));
+                            if(!AL.IsNullOrEmpty(message) && AL.j(AL.ErrorMessage(ex),message,true)) {
+                                throw new EntityNotFoundException(AL.ErrorMessage(ex));
                             }
                         }
                         throw ex;
                     }catch(System.Exception ex) {
-                        string error = AL.QK(ex);
+                        string error = AL.ErrorMessage(ex);
                         if(!error.Equals("Interrupted.")) {
                             throw new WrappedOperationException(error);
                         }
@@ -878,8 +878,8 @@ namespace ceo190K {
                                 property.h = type;
                                 u.Put(property.f,property);
                             }else if (type.IndexOf("Edm.") != 0 && name.IndexOf('.') > 0) {
-                                string[] typeParts = AL.OE(type,true,'|');
-                                string[] nameParts = AL.OE(name,true,'.');
+                                string[] typeParts = AL.Split(type,true,'|');
+                                string[] nameParts = AL.Split(name,true,'.');
                                 int depth = typeParts.Length < nameParts.Length ? typeParts.Length : nameParts.Length;
                                 ODataColumn parent = null;
                                 for(int level = 0; level < depth - 1; level++) {

@@ -72,7 +72,7 @@ throw new OperationException("CoreException", "Unsupported operation.");
 }
 OperationItem target = request.o.qa();
 ((PublishedItem)target).L(true);
-AL.OW(parameters, target, false);
+AL.CopyAttributes(parameters, target, false);
 ((PublishedItem)target).L(false);
 bool isSimple = AL.IsNullOrEmpty(operation.h); if (!isSimple) {
 IFL loader = new IFL(null);
@@ -93,7 +93,7 @@ bool noConnection = k == null; if (!noConnection) {
 ExchangeDataConnection connection = k;
 string format = "Retrying the request attempt number [{0}] after finding error: {1}";
 object[] args = new object[2];
-args[0] = this.retryCount; args[1] = AL.QK(error);
+args[0] = this.retryCount; args[1] = AL.ErrorMessage(error);
 connection.ek(XE.B(format, args), 2);
 }
 }

@@ -16,7 +16,7 @@ namespace ceo190K {
 
       // The login body is a JSON object built by formatting the three context values. The outer
       // braces are added here, not in the format string.
-      n(context, "{" + AL.Format("\"CompanyDB\": \"{0}\", \"UserName\": \"{1}\", \"Password\": \"{2}\"", new string[] { AL.fv(context.nU("companydb")), AL.fv(context.nU("user")), AL.fv(context.nU("password")) }) + "}", "POST", url, null, false, true);
+      n(context, "{" + AL.Format("\"CompanyDB\": \"{0}\", \"UserName\": \"{1}\", \"Password\": \"{2}\"", new string[] { AL.EscapeJson(context.nU("companydb")), AL.EscapeJson(context.nU("user")), AL.EscapeJson(context.nU("password")) }) + "}", "POST", url, null, false, true);
 
       // Every cookie set by the login call is stored as "key=value" lines joined with CRLF, with
       // no leading separator. The logout and other calls in the same context read them back from

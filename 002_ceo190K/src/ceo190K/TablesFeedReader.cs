@@ -256,7 +256,7 @@ namespace ceo190K {
 			if (!p) {
 				p = lastError is OperationException;
 				if (!p) {
-					throw new OperationException("TablesReader", AL.QK(lastError));
+					throw new OperationException("TablesReader", AL.ErrorMessage(lastError));
 				}
 				throw (OperationException)lastError;
 			}
@@ -318,7 +318,7 @@ namespace ceo190K {
 				}
 				p = lastError == null;
 				if (!p) {
-					throw lastError is OperationException ? (OperationException)lastError : new OperationException("TablesReader", AL.QK(lastError));
+					throw lastError is OperationException ? (OperationException)lastError : new OperationException("TablesReader", AL.ErrorMessage(lastError));
 				}
 			}
 		}

@@ -18,8 +18,8 @@ namespace ceo190K {
             outputs.o("ews");
             OrderedNameMap xpaths = new OrderedNameMap();
             H();
-            if (AL.x()) {
-                AL.mz(inputs, null);
+            if (AL.IsMacOS()) {
+                AL.UsePlatformHttpClient(inputs, null);
                 base.m.xT("UsePlatformHTTPClient=true");
             }
             string folderName = O.nU("foldername");
@@ -236,7 +236,7 @@ namespace ceo190K {
                                             // Each shared segment is pinned to its first instance
                                             // ([0]) so that both values land inside the same
                                             // element.
-                                            path = AL.Oy(path, "/" + segment, "/" + segment + "[0]");
+                                            path = AL.Replace(path, "/" + segment, "/" + segment + "[0]");
                                         }
                                     } finally {
                                         ((IDisposable)segmentEnumerator)?.Dispose();
@@ -245,7 +245,7 @@ namespace ceo190K {
                                     // The change index is renumbered. For example, position 3
                                     // merging into position 1 turns "SetItemField[3]" into
                                     // "SetItemField[1]".
-                                    path = AL.Oy(path, "[" + i + "]", "[" + existing.u() + "]");
+                                    path = AL.Replace(path, "[" + i + "]", "[" + existing.u() + "]");
                                     path = AddPrefix("t", elementName, path);
                                     map.Put(path, fieldValue);
                                     setFields.Add(path);
@@ -297,7 +297,7 @@ namespace ceo190K {
             var str = changes.ToString();
             // A change element left with nothing inside, for example after a merge, is dropped
             // from the output text.
-            str = AL.Oy(str, "<t:SetItemField></t:SetItemField>", "");
+            str = AL.Replace(str, "<t:SetItemField></t:SetItemField>", "");
             return str;
         }
         
@@ -366,7 +366,7 @@ namespace ceo190K {
             
             public WrittenField(string path, string fieldUri, int index) {
                 // Backslashes are normalised to slashes so that segment matching works.
-                fullPath = AL.Oy(path, "\\", "/");
+                fullPath = AL.Replace(path, "\\", "/");
                 parentSegment = GetParentSegment();
                 uri = fieldUri;
                 position = index;
@@ -401,7 +401,7 @@ namespace ceo190K {
             /// </summary>
             public SimpleList<string> o(string path) {
                 var common = new SimpleList<string>();
-                path = AL.Oy(path, "\\", "/");
+                path = AL.Replace(path, "\\", "/");
                 path = StringHelpers.Substring(path, path.IndexOf("/") + 1);
                 var ownSegments = StringHelpers.Split(fullPath, "/");
                 var otherSegments = StringHelpers.Split(path, "/");

@@ -103,8 +103,8 @@ namespace ceo190K
 
 				// The column list comes back as "names|values", each half comma-separated, so name
 				// i pairs with value i; e.g. "a,b|1,2" sets a=1 and b=2.
-				string[] sNamesArray = AL.OR(AL.OR(sUpdates, false, "|")[0], false, ",");
-				string[] sValuesArray = AL.OR(AL.OR(sUpdates, false, "|")[1], false, ",");
+				string[] sNamesArray = AL.Split(AL.Split(sUpdates, false, "|")[0], false, ",");
+				string[] sValuesArray = AL.Split(AL.Split(sUpdates, false, "|")[1], false, ",");
 
 				// Add any field names and values being changed to the InfoSet
 				foreach (ColumnInfo c in colInfo)
@@ -153,8 +153,8 @@ namespace ceo190K
 					throw new OperationException("ExchangeError", "You must specify column(s) to update");
 				}
 				
-				string[] sNamesArray = AL.OR(AL.OR(sUpdates, false, "|")[0], false, ",");
-				string[] sValuesArray = AL.OR(AL.OR(sUpdates, false, "|")[1], false, ",");
+				string[] sNamesArray = AL.Split(AL.Split(sUpdates, false, "|")[0], false, ",");
+				string[] sValuesArray = AL.Split(AL.Split(sUpdates, false, "|")[1], false, ",");
 
 				// Add any field names and values being changed to the InfoSet
 				foreach (ColumnInfo c in colInfo)
@@ -363,7 +363,7 @@ namespace ceo190K
             // Grab all current attendees... a little convoluted, but if we're updating something else and not the attendees, we need to know which were there before
             OperationItem oHelper = _oRequest.qJ();
             GetItemOperation op = new GetItemOperation();
-			AL.OW(oHelper, r, false);
+			AL.CopyAttributes(oHelper, r, false);
 			OperationItem[] resInfoSet = _oRequest.Ug(op, r);
 			string response = resInfoSet[0].nX("response");
 			XmlItemReader p = new XmlItemReader(_oRequest);

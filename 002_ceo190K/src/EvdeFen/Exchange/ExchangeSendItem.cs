@@ -25,8 +25,8 @@ namespace ceo190K {
       H();
 
       // On macOS the platform HTTP client is used, so the HTTPS policy is set first.
-      if (AL.x()) {
-        AL.mz(mirorel, null);
+      if (AL.IsMacOS()) {
+        AL.UsePlatformHttpClient(mirorel, null);
         base.m.xT("UsePlatformHTTPClient=true");
       }
 

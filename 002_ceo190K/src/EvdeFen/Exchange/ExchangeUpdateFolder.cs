@@ -20,8 +20,8 @@ namespace ceo190K {
       OrderedNameMap responseSchema = new OrderedNameMap();
 
       H();
-      if (AL.x()) {
-        AL.mz(mirorel, null);
+      if (AL.IsMacOS()) {
+        AL.UsePlatformHttpClient(mirorel, null);
         m.xT("UsePlatformHTTPClient=true");
       }
 

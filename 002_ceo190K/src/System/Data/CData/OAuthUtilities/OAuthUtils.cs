@@ -76,7 +76,7 @@ namespace System.Data.CData.OAuthUtilities {
 			XMLObjHandler = new XmlEventReader();
 			if(aConnection != null) {
 				m_Config = aConnection.qJ();
-				AL.OW(aConnection.qa(), m_Config, false);
+				AL.CopyAttributes(aConnection.qa(), m_Config, false);
 			}
 			InitializeOAuth();
 		}
@@ -380,7 +380,7 @@ namespace System.Data.CData.OAuthUtilities {
 
 		private void ParseKeyValue(string text, string separator, ObjectList list)
 		{
-			string[] kvpairs = AL.mA(text, separator);
+			string[] kvpairs = AL.Split(text, separator);
 			if (kvpairs != null)
 			{
 				for(int i = 0; i < kvpairs.Length; i++) {
@@ -498,7 +498,7 @@ namespace System.Data.CData.OAuthUtilities {
 				for (i=0; i < alEncode.Size(); i++) {
 					// '+' is turned into %20 after sorting, so a form-encoded space signs the same
 					// way as a percent-encoded one.
-					tempSB.Append(AL.Oy((string)alEncode.Get(i), "+", "%20"));
+					tempSB.Append(AL.Replace((string)alEncode.Get(i), "+", "%20"));
 					if (i != (alEncode.Size()-1)){
 						tempSB.Append('&');
 					}
