@@ -3,8 +3,8 @@ using System.Globalization;
 
 namespace ceo190K {
 	/// <summary>
-	/// A date and time read from text (j, p), moved by whole days (N), written in the ISO form the
-	/// services take (ToString) or in a given format (yj).
+	/// A date and time read from text (Parse), moved by whole days (AddDays), written in the ISO form the
+	/// services take (ToString) or in a given format (Format).
 	/// </summary>
 	internal class ServiceDateTime {
 		private DateTimeOffset value;
@@ -12,11 +12,11 @@ namespace ceo190K {
 		public ServiceDateTime() : this(DateTimeOffset.Now) { }
 		private ServiceDateTime(DateTimeOffset value) { this.value = value; }
 
-		public static ServiceDateTime j(string text) {
+		public static ServiceDateTime Parse(string text) {
 			return new ServiceDateTime(DateTimeOffset.Parse(text, CultureInfo.InvariantCulture, DateTimeStyles.AssumeUniversal));
 		}
 		/// <summary>Reads a date; with local set a value without offset is taken as local time, else as UTC.</summary>
-		public static ServiceDateTime p(string text, bool local, bool lenient) {
+		public static ServiceDateTime Parse(string text, bool local, bool lenient) {
 			DateTimeStyles styles = local ? DateTimeStyles.AssumeLocal : DateTimeStyles.AssumeUniversal;
 			DateTimeOffset parsed;
 			if (DateTimeOffset.TryParse(text, CultureInfo.InvariantCulture, styles, out parsed)) {
@@ -27,11 +27,11 @@ namespace ceo190K {
 			}
 			throw new FormatException("Invalid date value [" + text + "].");
 		}
-		public void N(int days) {
+		public void AddDays(int days) {
 			value = value.AddDays(days);
 		}
 		/// <summary>Writes the value in a format; an empty format gives the ISO form.</summary>
-		public string yj(string format) {
+		public string Format(string format) {
 			if (AL.IsNullOrEmpty(format)) {
 				return ToString();
 			}

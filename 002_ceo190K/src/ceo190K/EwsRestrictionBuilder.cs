@@ -830,11 +830,11 @@ namespace ceo190K
 		{
 			if (dataType.Equals("edm.datetime"))
 			{
-				value = ServiceDateTime.p(value, false, true).yj("yyyy-MM-dd'T'HH:mm:ssZ");
+				value = ServiceDateTime.Parse(value, false, true).Format("yyyy-MM-dd'T'HH:mm:ssZ");
 			}
 			else if (dataType.Equals("edm.time"))
 			{
-				value = ServiceDateTime.p(value, false, true).yj("");
+				value = ServiceDateTime.Parse(value, false, true).Format("");
 			}
 			return value;
 		}

@@ -189,18 +189,18 @@ namespace ceo190K  {
 				// With no start date the range runs from one unit before the end date up to the
 				// end date; with no end date it runs one unit past the start.
 				if (AL.IsNullOrEmpty(startValue)) {
-					endDate = ServiceDateTime.j(endValue);
-					startDate = ServiceDateTime.j(endValue);
-					startDate.N(-1);
+					endDate = ServiceDateTime.Parse(endValue);
+					startDate = ServiceDateTime.Parse(endValue);
+					startDate.AddDays(-1);
 				}
 				else if (AL.IsNullOrEmpty(endValue)) {
-					startDate = ServiceDateTime.j(startValue);
-					endDate = ServiceDateTime.j(startValue);
-					endDate.N(1);
+					startDate = ServiceDateTime.Parse(startValue);
+					endDate = ServiceDateTime.Parse(startValue);
+					endDate.AddDays(1);
 				}
 				else {
-					startDate = ServiceDateTime.j(startValue);
-					endDate = ServiceDateTime.j(endValue);
+					startDate = ServiceDateTime.Parse(startValue);
+					endDate = ServiceDateTime.Parse(endValue);
 				}
 
 				endValue = endDate.ToString();

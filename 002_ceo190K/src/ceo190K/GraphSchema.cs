@@ -138,9 +138,9 @@ namespace ceo190K {
       TextBuilder mirorelEntity = new TextBuilder();
       if (AL.EqualsIgnoreCase(tableName, "EventInstances")) {
         mirorelEntity.Append("StartDateTime=");
-        mirorelEntity.Append(ServiceDateTime.p(s.Get("start_datetime"), false, true).yj(""));
+        mirorelEntity.Append(ServiceDateTime.Parse(s.Get("start_datetime"), false, true).Format(""));
         mirorelEntity.Append("&EndDateTime=");
-        mirorelEntity.Append(ServiceDateTime.p(s.Get("end_datetime"), false, true).yj(""));
+        mirorelEntity.Append(ServiceDateTime.Parse(s.Get("end_datetime"), false, true).Format(""));
         mirorelEntity.Append("&");
       }
 

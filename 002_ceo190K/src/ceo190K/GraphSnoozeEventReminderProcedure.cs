@@ -35,8 +35,8 @@ namespace ceo190K
                 args = new Object[] { "DateTime and TimeZone" };
                 throw GraphResources.K("500", "Columns {0} are required", args);
             }
-            ServiceDateTime prompt = ServiceDateTime.j(localTime);
-            localTime = prompt.yj("");
+            ServiceDateTime prompt = ServiceDateTime.Parse(localTime);
+            localTime = prompt.Format("");
             String content = "{ \n \"newReminderTime\": { \n \"dateTime\": \" " + localTime + "\", \n \"timeZone\": \"" + timeZone + "\" \n }\n}";
 
             this.g = x + O + "events/" + EventId + "/snoozeReminder";

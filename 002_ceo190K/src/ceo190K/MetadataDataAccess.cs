@@ -1443,12 +1443,12 @@ namespace ceo190K {
 				{
 					// Unset times, info and status are left out of the row, not written as empty
 					// strings.
-					row.yh("LastModTime", status.B().yj("yyyy-MM-dd'T'HH:mm:ssZ"));
+					row.yh("LastModTime", status.B().Format("yyyy-MM-dd'T'HH:mm:ssZ"));
 				}
 				condition = status.H() != null;
 				if (condition)
 				{
-					row.yh("LastRunTime", status.H().yj("yyyy-MM-dd'T'HH:mm:ssZ"));
+					row.yh("LastRunTime", status.H().Format("yyyy-MM-dd'T'HH:mm:ssZ"));
 				}
 				row.yh("AffectedRows", string.Concat(status.T()));
 				condition = status.x() != null;
@@ -1474,7 +1474,7 @@ namespace ceo190K {
 			row.yh("Sql", stats.l);
 			row.yh("IsRunning", stats.F ? "true" : "false");
 			// A missing start time is written as null.
-			row.yh("StartTime", stats.A == null ? null : stats.A.yj("yyyy-MM-dd HH:mm:ss"));
+			row.yh("StartTime", stats.A == null ? null : stats.A.Format("yyyy-MM-dd HH:mm:ss"));
 			row.yh("AffectedRows", string.Concat(stats.bgj));
 			return row;
 		}
