@@ -4,23 +4,23 @@ using System.Text.RegularExpressions;
 
 namespace ceo190K {
 	/// <summary>
-	/// A node of the JSON document the path writer JsonPathWriter builds: a name, a value and a kind (w a string,
-	/// F a literal written as given, akk an object, Q an array), with its child nodes in order. K
+	/// A node of the JSON document the path writer JsonPathWriter builds: a name, a value and a kind (StringKind a string,
+	/// LiteralKind a literal written as given, ObjectKind an object, ArrayKind an array), with its child nodes in order. Write
 	/// writes the node: objects as {"name": value, ...}, arrays as [value, ...] (the names of an
 	/// array's entries are left out), strings quoted and escaped, literals as they are.
 	/// </summary>
 	internal class JsonNode {
-		public static readonly int w = 1;
-		public static readonly int F = 2;
-		public static readonly int akk = 3;
-		public static readonly int Q = 4;
+		public static readonly int StringKind = 1;
+		public static readonly int LiteralKind = 2;
+		public static readonly int ObjectKind = 3;
+		public static readonly int ArrayKind = 4;
 
 		private string name;
 		private string value;
 		private int kind;
 		private ObjectList children = new ObjectList();
 
-		public JsonNode(string name, string value) : this(name, value, w) { }
+		public JsonNode(string name, string value) : this(name, value, StringKind) { }
 
 		public JsonNode(string name, string value, int kind) {
 			this.name = name;
@@ -32,24 +32,24 @@ namespace ceo190K {
 			this.children = children;
 		}
 
-		public string T() { return name; }
-		public void L(string newName) { name = newName; }
-		public string G() { return value; }
-		public void G(string newValue) { value = newValue; }
-		public int m() { return kind; }
-		public void f(int newKind) { kind = newKind; }
-		public ObjectList E() { return children; }
-		public JsonNode Y(int index) { return (JsonNode)children.Get(index); }
-		public void D(JsonNode child) { children.Add(child); }
-		public void r() { children = new ObjectList(); }
+		public string GetName() { return name; }
+		public void SetName(string newName) { name = newName; }
+		public string GetValue() { return value; }
+		public void SetValue(string newValue) { value = newValue; }
+		public int GetKind() { return kind; }
+		public void SetKind(int newKind) { kind = newKind; }
+		public ObjectList GetChildren() { return children; }
+		public JsonNode GetChild(int index) { return (JsonNode)children.Get(index); }
+		public void AddChild(JsonNode child) { children.Add(child); }
+		public void ClearChildren() { children = new ObjectList(); }
 
 		/// <summary>Writes the node's value (its name is written by the object that holds it).</summary>
-		public void K(string indent, TextBuilder builder, bool pretty) {
-			bool container = kind == akk || kind == Q || children.Size() > 0;
+		public void Write(string indent, TextBuilder builder, bool pretty) {
+			bool container = kind == ObjectKind || kind == ArrayKind || children.Size() > 0;
 			if (!container) {
 				if (value == null) {
 					builder.Append("null");
-				} else if (kind == F) {
+				} else if (kind == LiteralKind) {
 					// A literal list is built with a comma after every entry (GraphSendMailProcedure): the comma before its closing bracket goes.
 					builder.Append(Regex.Replace(value, @",\s*([\]}])\s*$", "$1"));
 				} else {
@@ -57,19 +57,19 @@ namespace ceo190K {
 				}
 				return;
 			}
-			bool array = kind == Q;
+			bool array = kind == ArrayKind;
 			string inner = indent + "  ";
 			builder.Append(array ? "[" : "{");
 			for (int i = 0; i < children.Size(); i++) {
-				JsonNode child = Y(i);
+				JsonNode child = GetChild(i);
 				builder.Append(i > 0 ? "," : "");
 				if (pretty) {
 					builder.Append("\n").Append(inner);
 				}
 				if (!array) {
-					builder.Append("\"").Append(AL.EscapeJson(child.T())).Append("\":").Append(pretty ? " " : "");
+					builder.Append("\"").Append(AL.EscapeJson(child.GetName())).Append("\":").Append(pretty ? " " : "");
 				}
-				child.K(inner, builder, pretty);
+				child.Write(inner, builder, pretty);
 			}
 			if (pretty && children.Size() > 0) {
 				builder.Append("\n").Append(indent);

@@ -60,11 +60,11 @@ namespace ceo190K
                             val = val + "{ \"emailAddress\": { \"address\" : \"" + s + "\" } }" + ",";
                         }
                         val = val + "]";
-                        FormatJSON.C("/json/Message/" + mapped[i], val, JsonNode.F, false);
+                        FormatJSON.C("/json/Message/" + mapped[i], val, JsonNode.LiteralKind, false);
                     }
                     else
                     {
-                        FormatJSON.C("/json/Message/" + mapped[i], val, JsonNode.w, false);
+                        FormatJSON.C("/json/Message/" + mapped[i], val, JsonNode.StringKind, false);
                     }
                 }
             }
@@ -97,7 +97,7 @@ namespace ceo190K
                     }
                 }
                 attJSON = attJSON + "]";
-                FormatJSON.C("/json/Message/Attachments", attJSON, JsonNode.F, false);
+                FormatJSON.C("/json/Message/Attachments", attJSON, JsonNode.LiteralKind, false);
             }
 
             this.g = x + O + "sendMail";

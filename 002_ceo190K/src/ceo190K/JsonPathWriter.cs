@@ -41,8 +41,8 @@ namespace ceo190K
 				string[] parts = AL.Split(xpath, false, '/');
 				string text = value;
 				if (!AL.IsNullOrEmpty(text)) {
-					if (type == JsonNode.F) text = this.EncodeValue(value);
-					else if (type == JsonNode.akk) text = text.Trim();
+					if (type == JsonNode.LiteralKind) text = this.EncodeValue(value);
+					else if (type == JsonNode.ObjectKind) text = text.Trim();
 				}
 				// Every segment moves current one level down; current is reset to null at the end
 				// so the next call starts again from the roots.
@@ -59,7 +59,7 @@ namespace ceo190K
 					// NODE DOES NOT EXIST
 					if (current == null) {
 						foreach(JsonNode root in rootNodes)
-							if (root.T().Equals(name)) {
+							if (root.GetName().Equals(name)) {
 							current = root;
 							break;
 						}
@@ -68,36 +68,36 @@ namespace ceo190K
 						if (current == null) {
 							current = new JsonNode(name, "");
 							if (last) {
-								if (type == JsonNode.Q && text != null) {
+								if (type == JsonNode.ArrayKind && text != null) {
 									JsonNode leaf = new JsonNode("",text);
-									current.D(leaf);
+									current.AddChild(leaf);
 								} else 
-									current.G(text); //LEAF
-								current.f(type);
-							} else if (amp && type<=JsonNode.F) {
+									current.SetValue(text); //LEAF
+								current.SetKind(type);
+							} else if (amp && type<=JsonNode.LiteralKind) {
 								// In row mode, a root whose next segment is "Row" becomes a list,
 								// and any other root becomes an object.
 								if (BaseName(parts[l+1]).Equals("Row")) {
-									current.f(JsonNode.Q);
+									current.SetKind(JsonNode.ArrayKind);
 								} else {
-									current.f(JsonNode.akk);
+									current.SetKind(JsonNode.ObjectKind);
 								}
 							} // Singular Object
 							rootNodes.Add(current);
 						// SOMETHING EXISTS, AND SO DOES THIS NODE
 						} else {
-							if (type == JsonNode.Q && index > 0) {
+							if (type == JsonNode.ArrayKind && index > 0) {
 								// Add New Node With Value
 								JsonNode leaf = new JsonNode("", text);
 								// This is the case where a list is put on a list like //Contacts[0]/Contact/Email
-								if (current.E().Size() > 0 && current.Y(0).T().Equals("Row")) {
-									JsonNode row = new JsonNode("Row", "", JsonNode.Q);
-									row.D(leaf);
-									current.D(row); // Add to last Element in Row List
+								if (current.GetChildren().Size() > 0 && current.GetChild(0).GetName().Equals("Row")) {
+									JsonNode row = new JsonNode("Row", "", JsonNode.ArrayKind);
+									row.AddChild(leaf);
+									current.AddChild(row); // Add to last Element in Row List
 								// Normal Case
-								} else current.D(leaf);
-							} else if (last && type > JsonNode.F) { //This catches single valued object that aren't actual arrays
-								current.f(type);
+								} else current.AddChild(leaf);
+							} else if (last && type > JsonNode.LiteralKind) { //This catches single valued object that aren't actual arrays
+								current.SetKind(type);
 							}
 						}
 					// SOMETHING EXISTS
@@ -107,14 +107,14 @@ namespace ceo190K
 						int foundAt=-1;
 						// The search stops once position reaches the index, so foundAt is the
 						// match at the requested index, or the last match seen.
-						for (int j=0;j<current.E().Size() && position<index;j++) {
-							if (current.Y(j).T().Equals(name)) {
+						for (int j=0;j<current.GetChildren().Size() && position<index;j++) {
+							if (current.GetChild(j).GetName().Equals(name)) {
 								found = true;
 								foundAt = j;
 								// For a final list value, position jumps to the child count of
 								// that node, so the new value is appended to it.
-								if (last && ((type == JsonNode.Q && !name.Equals("Row")) || (amp && current.Y(j).m()==JsonNode.Q))) {
-									position = current.Y(j).E().Size()-1;
+								if (last && ((type == JsonNode.ArrayKind && !name.Equals("Row")) || (amp && current.GetChild(j).GetKind()==JsonNode.ArrayKind))) {
+									position = current.GetChild(j).GetChildren().Size()-1;
 								} else
 									position++;
 							}
@@ -125,55 +125,55 @@ namespace ceo190K
 						if (amp) {
 							if (!found) {
 								JsonNode child = new JsonNode(name, (last) ? text : "", type);
-								if (current.T().Equals("Row")) current.f(JsonNode.akk);
-								current.D(child); current = child;
+								if (current.GetName().Equals("Row")) current.SetKind(JsonNode.ObjectKind);
+								current.AddChild(child); current = child;
 							} else {
 								if (position==index) { // Its in the right location
-									if (last) {current=current.Y(foundAt);current.G(text);}
-									else current=current.Y(foundAt);
+									if (last) {current=current.GetChild(foundAt);current.SetValue(text);}
+									else current=current.GetChild(foundAt);
 								} else {
-									if (foundAt >= 0 && foundAt < current.E().Size()) {
-										JsonNode existing = current.Y(foundAt);
+									if (foundAt >= 0 && foundAt < current.GetChildren().Size()) {
+										JsonNode existing = current.GetChild(foundAt);
 										if (last) {
 											// A scalar that gets a second value becomes a list:
 											// its old value moves into an unnamed child and the
 											// new value is added after it.
-											if (existing.E().Size()==0 && existing.m() != JsonNode.Q) {
-												JsonNode moved = new JsonNode("",existing.G(),existing.m());
-												existing.G(""); existing.f(JsonNode.Q); existing.D(moved);
+											if (existing.GetChildren().Size()==0 && existing.GetKind() != JsonNode.ArrayKind) {
+												JsonNode moved = new JsonNode("",existing.GetValue(),existing.GetKind());
+												existing.SetValue(""); existing.SetKind(JsonNode.ArrayKind); existing.AddChild(moved);
 											}
 											// Case when no list and a list is present //Contacts/Contact[0]/Email
-											if (!existing.Y(0).T().Equals("Row")) {
+											if (!existing.GetChild(0).GetName().Equals("Row")) {
 												JsonNode leaf = new JsonNode("",text,type);
-												existing.D(leaf);
+												existing.AddChild(leaf);
 											}
 										} else { // Add empty node, if a row element is marked
 											if (name.Equals("Row")) {
-												JsonNode row = new JsonNode("Row", "", (type<JsonNode.akk) ? JsonNode.akk : type);
-												current.D(row);
+												JsonNode row = new JsonNode("Row", "", (type<JsonNode.ObjectKind) ? JsonNode.ObjectKind : type);
+												current.AddChild(row);
 												current = row;
 											}
 											// Wrap with a row element if provided with row indexer.
 											else {
-												if (!existing.Y(0).T().Equals("Row")) {
+												if (!existing.GetChild(0).GetName().Equals("Row")) {
 													// Existing children are wrapped into one "Row" and a
 													// new empty "Row" is added, so the node now holds
 													// two rows.
-													JsonNode row = new JsonNode("Row", JsonNode.akk, new ObjectList(existing.E()));
-													existing.r(); existing.f(JsonNode.Q); existing.D(row);
-													row = new JsonNode("Row", "", JsonNode.akk);
-													existing.D(row);
+													JsonNode row = new JsonNode("Row", JsonNode.ObjectKind, new ObjectList(existing.GetChildren()));
+													existing.ClearChildren(); existing.SetKind(JsonNode.ArrayKind); existing.AddChild(row);
+													row = new JsonNode("Row", "", JsonNode.ObjectKind);
+													existing.AddChild(row);
 													current = row;
 												} else {
 													// A new row is appended only when the index is one
 													// past the last row; any other index reuses the last
 													// row.
-													if (index==existing.E().Size()) {
-														JsonNode row = new JsonNode("Row", "", JsonNode.Q);
-														existing.D(row);
+													if (index==existing.GetChildren().Size()) {
+														JsonNode row = new JsonNode("Row", "", JsonNode.ArrayKind);
+														existing.AddChild(row);
 														current=row;
 													} else
-														current=existing.Y(existing.E().Size()-1);
+														current=existing.GetChild(existing.GetChildren().Size()-1);
 												}
 											}
 										}
@@ -187,15 +187,15 @@ namespace ceo190K
 						} else {
 							if (!found) {
 								JsonNode child;
-								if (last && type == JsonNode.Q && text!=null) {
-									current.f(JsonNode.akk);
+								if (last && type == JsonNode.ArrayKind && text!=null) {
+									current.SetKind(JsonNode.ObjectKind);
 									// An unnamed child holds the text when asTextNode is set or
 									// the text is empty; otherwise the value is stored on the node
 									// itself.
 									if (asTextNode || AL.IsNullOrEmpty(text)) {
 										child = new JsonNode(name,"",type);
 										JsonNode leaf = new JsonNode("",text);
-										child.D(leaf);
+										child.AddChild(leaf);
 									} else {
 										child = new JsonNode(name,text,type);
 									}
@@ -204,54 +204,54 @@ namespace ceo190K
 										// When the first "Row" appears, each existing sibling that
 										// is not a row is renamed to "Row" and its content is
 										// moved into a child.
-										for (int j=0;j<current.E().Size();j++) if (!current.Y(j).T().Equals("Row")) {
-											JsonNode existing = current.Y(j); JsonNode moved = new JsonNode(existing.T(),existing.G(),existing.m()); existing.L("Row"); existing.G(""); existing.f(JsonNode.Q); existing.D(moved);
+										for (int j=0;j<current.GetChildren().Size();j++) if (!current.GetChild(j).GetName().Equals("Row")) {
+											JsonNode existing = current.GetChild(j); JsonNode moved = new JsonNode(existing.GetName(),existing.GetValue(),existing.GetKind()); existing.SetName("Row"); existing.SetValue(""); existing.SetKind(JsonNode.ArrayKind); existing.AddChild(moved);
 										}
-										if (current.m() == JsonNode.akk) current.f(JsonNode.Q);
-										child = new JsonNode(name, (last) ? text : "", (type<JsonNode.akk) ? JsonNode.akk : type);
+										if (current.GetKind() == JsonNode.ObjectKind) current.SetKind(JsonNode.ArrayKind);
+										child = new JsonNode(name, (last) ? text : "", (type<JsonNode.ObjectKind) ? JsonNode.ObjectKind : type);
 									} else if (!last) {
-										if (current.T().Equals("Row")) current.f(JsonNode.akk);
-										child = new JsonNode(name, "", JsonNode.akk);
+										if (current.GetName().Equals("Row")) current.SetKind(JsonNode.ObjectKind);
+										child = new JsonNode(name, "", JsonNode.ObjectKind);
 									} else {
-										if (type==JsonNode.Q)current.f(JsonNode.akk);
+										if (type==JsonNode.ArrayKind)current.SetKind(JsonNode.ObjectKind);
 										child = new JsonNode(name, text, type);
 									}
 								}
-								current.D(child); current = child;
+								current.AddChild(child); current = child;
 								
 							} else {
 								if (position==index) { // Its in the right location
-									if (last) {current=current.Y(foundAt);current.G(text);}
-									else current=current.Y(foundAt);
+									if (last) {current=current.GetChild(foundAt);current.SetValue(text);}
+									else current=current.GetChild(foundAt);
 								} else if (position==index-1) {
-									JsonNode existing = current.Y(foundAt);
+									JsonNode existing = current.GetChild(foundAt);
 									if (name.Equals("Row")) {
-										JsonNode row = new JsonNode("Row", "", (type<JsonNode.akk) ? JsonNode.akk : type);
-										if (last)row.D(new JsonNode("", text, type));
-										current.D(row);
+										JsonNode row = new JsonNode("Row", "", (type<JsonNode.ObjectKind) ? JsonNode.ObjectKind : type);
+										if (last)row.AddChild(new JsonNode("", text, type));
+										current.AddChild(row);
 										current = row;
 									// Pointing to something that doesn't exist
-									} else if (last && type == JsonNode.Q) {
-										JsonNode entry = current.Y(foundAt);
-										if (entry.E().Size() > 0 && entry.Y(0).T().Equals("Row")) {
-											entry = new JsonNode("Row", "", JsonNode.Q);
-											entry.D(new JsonNode("", text));
+									} else if (last && type == JsonNode.ArrayKind) {
+										JsonNode entry = current.GetChild(foundAt);
+										if (entry.GetChildren().Size() > 0 && entry.GetChild(0).GetName().Equals("Row")) {
+											entry = new JsonNode("Row", "", JsonNode.ArrayKind);
+											entry.AddChild(new JsonNode("", text));
 										} else {
 											entry = new JsonNode("", text);
 										}
-										current.Y(foundAt).D(entry);
-									} else if (last && existing.E().Size()==0 && existing.m() != JsonNode.Q) {
-										JsonNode moved = new JsonNode("",existing.G(),existing.m());
-										existing.G(""); existing.f(JsonNode.Q); existing.D(moved);
+										current.GetChild(foundAt).AddChild(entry);
+									} else if (last && existing.GetChildren().Size()==0 && existing.GetKind() != JsonNode.ArrayKind) {
+										JsonNode moved = new JsonNode("",existing.GetValue(),existing.GetKind());
+										existing.SetValue(""); existing.SetKind(JsonNode.ArrayKind); existing.AddChild(moved);
 										JsonNode leaf = new JsonNode("",text,type);
-										existing.D(leaf);
+										existing.AddChild(leaf);
 									} else {
 										JsonNode child = new JsonNode(name, text, type);
-										current.D(child); current = child;
+										current.AddChild(child); current = child;
 									}
 								// NOT CORRECT
 								} else {
-									if (last) {current=current.Y(foundAt);current.f(type);}
+									if (last) {current=current.GetChild(foundAt);current.SetKind(type);}
 									else
 										throw new OperationException("Invalid Xpath", "XPath index is invalid.  You have skipped a repeated element.");
 								}
@@ -309,7 +309,7 @@ namespace ceo190K
 		public override string ToString() {
 			TextBuilder builder = new TextBuilder();
 			for (int i = 0; i < rootNodes.Size(); i++)
-				((JsonNode) rootNodes.Get(i)).K("", builder, J);
+				((JsonNode) rootNodes.Get(i)).Write("", builder, J);
 			string result;
 			// A result that holds only an empty array or an empty object comes out as an empty
 			// string.
