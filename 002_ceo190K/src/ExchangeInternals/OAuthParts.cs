@@ -66,7 +66,7 @@ namespace ceo190K {
 }
 
 namespace ceo190K {
-	/// <summary>An OAuth parameter: its name (W), value (Q, set with E) and whether it goes with the request (u).</summary>
+	/// <summary>An OAuth parameter: its name, value and whether it goes with the request.</summary>
 	internal class OAuthParameter {
 		private readonly string name;
 		private string value;
@@ -78,10 +78,10 @@ namespace ceo190K {
 			this.value = value;
 			this.request = request;
 		}
-		public string W() { return name; }
-		public string Q() { return value; }
-		public void E(string newValue) { value = newValue; }
-		public bool u() { return request; }
+		public string GetName() { return name; }
+		public string GetValue() { return value; }
+		public void SetValue(string newValue) { value = newValue; }
+		public bool IsRequestParameter() { return request; }
 	}
 
 	/// <summary>HMAC: j gives the key of a hash (hashed when longer than a block), K the MAC of data under it.</summary>

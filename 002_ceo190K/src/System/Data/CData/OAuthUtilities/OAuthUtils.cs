@@ -111,10 +111,10 @@ namespace System.Data.CData.OAuthUtilities {
 			return m_Hashtable.Size();
 		}
 		public string GetParamName(int index) {
-			return ((OAuthParameter)m_Hashtable.Get(index)).W();
+			return ((OAuthParameter)m_Hashtable.Get(index)).GetName();
 		}
 		public string GetParamValue(int index) {
-			return ((OAuthParameter)m_Hashtable.Get(index)).Q();
+			return ((OAuthParameter)m_Hashtable.Get(index)).GetValue();
 		}
 
 		public string GetLastResponse() {
@@ -310,7 +310,7 @@ namespace System.Data.CData.OAuthUtilities {
 			for(int i = 0; i < m_Hashtable.Size(); i++)
 			{
 				OAuthParameter h = (OAuthParameter)m_Hashtable.Get(i);
-				if( (h.u() == isURL) && (h.W().Equals(key)) ) {
+				if( (h.IsRequestParameter() == isURL) && (h.GetName().Equals(key)) ) {
 					return i;
 				}
 			}
@@ -460,8 +460,8 @@ namespace System.Data.CData.OAuthUtilities {
 				// Only parameters flagged by u() are signed, and realm is always left out. Values
 				// read from a response are stored with false as the third argument, so they never
 				// reach the base string.
-				if (h.u() && (!h.W().Equals("realm")) ) {
-					alEncode.Add(EncodeParam(h.W(), OauthVersion) + "=" + EncodeParam(h.Q(), OauthVersion) );
+				if (h.IsRequestParameter() && (!h.GetName().Equals("realm")) ) {
+					alEncode.Add(EncodeParam(h.GetName(), OauthVersion) + "=" + EncodeParam(h.GetValue(), OauthVersion) );
 				}
 			}
 			if( !( (AL.IsNullOrEmpty(DataForm)) || AL.IsNullOrEmpty(FormContentType) )) {
@@ -599,11 +599,11 @@ namespace System.Data.CData.OAuthUtilities {
 			for (int i=0; i<m_Hashtable.Size(); i++)
 			{
 				OAuthParameter h = (OAuthParameter)m_Hashtable.Get(i);
-				if(h.u())
+				if(h.IsRequestParameter())
 				{
-					sb.Append(h.W());
+					sb.Append(h.GetName());
 					sb.Append(dbl_q);
-					sb.Append(EncodeParam(h.Q(), OauthVersion));
+					sb.Append(EncodeParam(h.GetValue(), OauthVersion));
 					sb.Append(coma);
 				}
 			}
@@ -723,14 +723,14 @@ namespace System.Data.CData.OAuthUtilities {
 			}
 			for (int i = 0; i < m_Hashtable.Size(); i++) {
 				OAuthParameter h = (OAuthParameter)m_Hashtable.Get(i);
-				if(!h.u()) {
-					String x = h.W().ToLower();
+				if(!h.IsRequestParameter()) {
+					String x = h.GetName().ToLower();
 					// Key matching ignores case, and both 1.0's oauth_token and 2.0's access_token
 					// fill Token.
 					if(x.Equals("oauth_token") || x.Equals("access_token") ) {
-						Token = h.Q();
+						Token = h.GetValue();
 					}else if (x.Equals("oauth_token_secret")) {
-						TokenSecret = h.Q();
+						TokenSecret = h.GetValue();
 					}
 				}
 			}
@@ -745,7 +745,7 @@ namespace System.Data.CData.OAuthUtilities {
 		public void AddOrUpdateParam(string key, string value) {
 			int index = ContainsKeyValue(key, true);
 			if (index >= 0) {
-				((OAuthParameter)m_Hashtable.Get(index)).E(value);
+				((OAuthParameter)m_Hashtable.Get(index)).SetValue(value);
 			}
 			else {
 				m_Hashtable.Add(new OAuthParameter(key, value));
@@ -895,9 +895,9 @@ namespace System.Data.CData.OAuthUtilities {
 				for (int i=0; i<m_Hashtable.Size(); i++)
 				{
 					OAuthParameter h = (OAuthParameter)m_Hashtable.Get(i);
-					if(h.u())
+					if(h.IsRequestParameter())
 					{
-						string LHKey = EncodeParam(h.W(), OauthVersion);
+						string LHKey = EncodeParam(h.GetName(), OauthVersion);
 						sb.Append(LHKey);
 						sb.Append('=');
 						string v; 
@@ -909,7 +909,7 @@ namespace System.Data.CData.OAuthUtilities {
 							alSkipList.Add(LHKey);
 						}
 						else {
-							v = EncodeParam(h.Q(), OauthVersion);
+							v = EncodeParam(h.GetValue(), OauthVersion);
 						}
 						sb.Append(v);
 						sb.Append('&');
@@ -1065,11 +1065,11 @@ namespace System.Data.CData.OAuthUtilities {
 					for (int i=0; i<m_Hashtable.Size(); i++)
 					{
 						OAuthParameter h = (OAuthParameter)m_Hashtable.Get(i);
-						if(h.u())
+						if(h.IsRequestParameter())
 						{
-							authURL.Append(EncodeParam(h.W(), OauthVersion));
+							authURL.Append(EncodeParam(h.GetName(), OauthVersion));
 							authURL.Append('=');
-							authURL.Append(EncodeParam(h.Q(), OauthVersion));
+							authURL.Append(EncodeParam(h.GetValue(), OauthVersion));
 							authURL.Append('&');
 						}
 					}
