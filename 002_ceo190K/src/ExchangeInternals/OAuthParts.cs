@@ -84,12 +84,12 @@ namespace ceo190K {
 		public bool IsRequestParameter() { return request; }
 	}
 
-	/// <summary>HMAC: j gives the key of a hash (hashed when longer than a block), K the MAC of data under it.</summary>
+	/// <summary>HMAC: PrepareKey gives the key of a hash (hashed when longer than a block), ComputeMac the MAC of data under it.</summary>
 	internal static class HmacSha1 {
-		public static byte[] j(HashAlgorithm hash, byte[] key) {
+		public static byte[] PrepareKey(HashAlgorithm hash, byte[] key) {
 			return key.Length > 64 ? hash.ComputeHash(key) : key;
 		}
-		public static byte[] K(HashAlgorithm hash, byte[] key, byte[] data) {
+		public static byte[] ComputeMac(HashAlgorithm hash, byte[] key, byte[] data) {
 			using (HMAC mac = hash is SHA256 ? (HMAC)new HMACSHA256(key) : new HMACSHA1(key)) {
 				return mac.ComputeHash(data);
 			}

@@ -540,7 +540,7 @@ namespace System.Data.CData.OAuthUtilities {
 					byte[] SignatureString = AL.Qv(ConsumerSecret + "&" + EncodedTokenSecret);
 	
 					try{
-						AddParamIfMissing("oauth_signature", AL.fN(HmacSha1.K(HashAlgorithm.Create("SHA1"), HmacSha1.j(HashAlgorithm.Create("SHA1"), SignatureString), HttpString)));
+						AddParamIfMissing("oauth_signature", AL.fN(HmacSha1.ComputeMac(HashAlgorithm.Create("SHA1"), HmacSha1.PrepareKey(HashAlgorithm.Create("SHA1"), SignatureString), HttpString)));
 					}
 					catch(Exception) {
 						throw OAuthErrors.E("OAuthException", "Cryptographic packages not available, unable to compute HMAC.", new object[0]);
@@ -549,7 +549,7 @@ namespace System.Data.CData.OAuthUtilities {
 				else if(SignatureMethod == HMAC_SHA256) {
 					byte[] SignatureString = AL.Qv(ConsumerSecret + "&" + EncodedTokenSecret);
 					try {
-						AddParamIfMissing("oauth_signature", AL.fN(HmacSha1.K(HashAlgorithm.Create("SHA-256"), HmacSha1.j(HashAlgorithm.Create("SHA-256"), SignatureString), HttpString)));
+						AddParamIfMissing("oauth_signature", AL.fN(HmacSha1.ComputeMac(HashAlgorithm.Create("SHA-256"), HmacSha1.PrepareKey(HashAlgorithm.Create("SHA-256"), SignatureString), HttpString)));
 					}
 					catch(Exception) {
 						throw OAuthErrors.E("OAuthException", "Cryptographic packages not available, unable to compute HMAC.", new object[0]);
