@@ -111,7 +111,7 @@ namespace ceo190K {
 
 	/// <summary>Reads a yes/no setting: true, yes, on or 1.</summary>
 	internal static class YesNoSetting {
-		public static bool E(string value) {
+		public static bool Parse(string value) {
 			return AL.ParseBool(value, false);
 		}
 	}

@@ -353,7 +353,7 @@ namespace ceo190K {
 
                     bool useEtags = true;
                     if(!AL.IsNullOrEmpty(dfv.nU("useetags"))) {
-                        useEtags = YesNoSetting.E(dfv.nU("useetags"));
+                        useEtags = YesNoSetting.Parse(dfv.nU("useetags"));
                     }
                     if(useEtags) {
                         if(!AL.IsNullOrEmpty(dfv.nU("etag"))) {
@@ -421,7 +421,7 @@ namespace ceo190K {
 
                     bool useEtags = true;
                     if(!AL.IsNullOrEmpty(dfv.nU("useetags"))) {
-                        useEtags = YesNoSetting.E(dfv.nU("useetags"));
+                        useEtags = YesNoSetting.Parse(dfv.nU("useetags"));
                     }
                     if(useEtags) {
                         if(!AL.IsNullOrEmpty(dfv.nU("etag"))) {
