@@ -147,7 +147,7 @@ namespace ceo190K {
 			string regex = AL.LikeToRegex(pattern);
 			items.RemoveAll(item => {
 				string v = Field(item, field);
-				return v == null || !LikeMatcher.H(v, regex);
+				return v == null || !LikeMatcher.IsMatch(v, regex);
 			});
 		}
 
@@ -342,7 +342,7 @@ namespace ceo190K {
 
 	/// <summary>Matches text against a regular expression made from a LIKE pattern (AL.LikeToRegex), ignoring case.</summary>
 	internal static class LikeMatcher {
-		public static bool H(string text, string regex) {
+		public static bool IsMatch(string text, string regex) {
 			return Regex.IsMatch(text, regex, RegexOptions.IgnoreCase | RegexOptions.Singleline);
 		}
 	}

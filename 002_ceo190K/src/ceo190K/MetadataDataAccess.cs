@@ -2094,7 +2094,7 @@ namespace ceo190K {
 					condition = StringHelpers.EqualsIgnoreCase(op, "LIKE");
 					if (condition)
 					{
-						matched = LikeMatcher.H(cell, AL.LikeToRegex(value));
+						matched = LikeMatcher.IsMatch(cell, AL.LikeToRegex(value));
 					}
 					else
 					{
