@@ -349,7 +349,7 @@ namespace ceo190K {
 
 	/// <summary>The message of an error, with the messages of its causes.</summary>
 	internal static class ErrorMessages {
-		public static string Y(Exception error) {
+		public static string FullMessage(Exception error) {
 			string message = AL.ErrorMessage(error);
 			for (Exception inner = error.InnerException; inner != null; inner = inner.InnerException) {
 				if (!message.Contains(inner.Message)) {

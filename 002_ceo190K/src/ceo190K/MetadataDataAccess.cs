@@ -1084,7 +1084,7 @@ namespace ceo190K {
 				{
 					// Load failures are reported to the connection and not thrown, so the query
 					// returns no rows instead of failing.
-					this.dataConnection.ek(ErrorMessages.Y(ex), 1);
+					this.dataConnection.ek(ErrorMessages.FullMessage(ex), 1);
 				}
 			}
 			else
@@ -1105,7 +1105,7 @@ namespace ceo190K {
 				}
 				catch (System.Exception ex)
 				{
-					this.dataConnection.ek(ErrorMessages.Y(ex), 1);
+					this.dataConnection.ek(ErrorMessages.FullMessage(ex), 1);
 				}
 			}
 			condition = !AL.HasWildcard(this.schemaPattern, null) || this.schemaPattern == null;
@@ -1300,7 +1300,7 @@ namespace ceo190K {
 				}
 				catch (System.Exception ex)
 				{
-					this.dataConnection.ek(ErrorMessages.Y(ex), 1);
+					this.dataConnection.ek(ErrorMessages.FullMessage(ex), 1);
 				}
 				// Failures are reported and not thrown, so an empty array still produces a valid,
 				// empty result.
@@ -1314,7 +1314,7 @@ namespace ceo190K {
 				}
 				catch (System.Exception ex)
 				{
-					this.dataConnection.ek(ErrorMessages.Y(ex), 1);
+					this.dataConnection.ek(ErrorMessages.FullMessage(ex), 1);
 				}
 				return ToForeignKeyRows(foreignKeys, "FOREIGNKEY_TYPE_IMPORT");
 			}
@@ -2132,7 +2132,7 @@ namespace ceo190K {
 					}
 					catch (System.Exception ex)
 					{
-						throw new OperationException("", ErrorMessages.Y(ex), ex);
+						throw new OperationException("", ErrorMessages.FullMessage(ex), ex);
 					}
 				}
 			}
@@ -2156,7 +2156,7 @@ namespace ceo190K {
 					}
 					catch (System.Exception ex)
 					{
-						throw new OperationException("", ErrorMessages.Y(ex), ex);
+						throw new OperationException("", ErrorMessages.FullMessage(ex), ex);
 					}
 				}
 			}
