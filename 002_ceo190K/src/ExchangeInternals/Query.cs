@@ -19,7 +19,7 @@ namespace ceo190K {
 	/// <summary>Name comparison used when matching column names.</summary>
 	internal static class NameComparison {
 		/// <summary>Whether two identifiers name the same thing: case is ignored, and so are enclosing brackets or quotes.</summary>
-		public static bool VH(string a, string b) {
+		public static bool SameName(string a, string b) {
 			return string.Equals(Plain(a), Plain(b), StringComparison.OrdinalIgnoreCase);
 		}
 
@@ -52,7 +52,7 @@ namespace ceo190K {
 
 		public ColumnInfo r(string name) {
 			foreach (ColumnInfo column in items) {
-				if (NameComparison.VH(column.GetColumnName(), name)) {
+				if (NameComparison.SameName(column.GetColumnName(), name)) {
 					return column;
 				}
 			}
@@ -61,7 +61,7 @@ namespace ceo190K {
 
 		/// <summary>The place of a column by name, or -1 (the table is not checked).</summary>
 		public int u(string name, string table) {
-			return items.FindIndex(c => NameComparison.VH(c.GetColumnName(), name));
+			return items.FindIndex(c => NameComparison.SameName(c.GetColumnName(), name));
 		}
 
 		public ColumnInfo N(int i) { return items[i]; }
@@ -141,7 +141,7 @@ namespace ceo190K {
 		public static void H(SqlCriteria criteria, SimpleList<string> values, string column, int max) {
 			SqlColumn left = criteria.GetLeft() as SqlColumn;
 			SqlExpressionList list = criteria.GetRight() as SqlExpressionList;
-			if (left == null || list == null || !NameComparison.VH(left.GetColumnName(), column)) {
+			if (left == null || list == null || !NameComparison.SameName(left.GetColumnName(), column)) {
 				return;
 			}
 			foreach (SqlExpression item in list.GetExprList()) {
@@ -195,7 +195,7 @@ namespace ceo190K {
 		}
 
 		private static bool IsColumn(SqlExpression e, string name) {
-			return e is SqlGeneralColumn && NameComparison.VH(((SqlColumn)e).GetColumnName(), name);
+			return e is SqlGeneralColumn && NameComparison.SameName(((SqlColumn)e).GetColumnName(), name);
 		}
 
 		private static IEnumerable<SqlCriteria> Comparisons(SqlExpression e) {

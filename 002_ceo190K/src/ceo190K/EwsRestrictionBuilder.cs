@@ -203,7 +203,7 @@ namespace ceo190K
 						for (int i = 0; i < columnInfos.Length; i = i + 1)
 						{
 							ColumnInfo columnInfo = columnInfos[i];
-							if (columnInfo.GetColumnName() != null && NameComparison.VH(columnInfo.GetColumnName(), resolvedColumnName))
+							if (columnInfo.GetColumnName() != null && NameComparison.SameName(columnInfo.GetColumnName(), resolvedColumnName))
 							{
 								text2 = columnInfo.GetExtraInfo("other:fieldURI");
 								text = columnInfo.GetExtraInfo("other:fieldindex");
@@ -582,7 +582,7 @@ namespace ceo190K
 									for (int j = 0; j < columnInfos.Length; j = j + 1)
 									{
 										ColumnInfo columnInfo = columnInfos[j];
-										if (columnInfo.GetColumnName() != null && NameComparison.VH(columnInfo.GetColumnName(), text))
+										if (columnInfo.GetColumnName() != null && NameComparison.SameName(columnInfo.GetColumnName(), text))
 										{
 											text3 = ExchangeProcedureBase.G(columnInfo);
 											text3 = text3.ToLower();
