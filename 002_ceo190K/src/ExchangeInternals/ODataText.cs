@@ -116,12 +116,12 @@ namespace ceo190K {
 		}
 	}
 
-	/// <summary>A log file: I opens it, u appends a message of a verbosity level.</summary>
+	/// <summary>A log file: Open opens it, Write appends a message of a verbosity level.</summary>
 	internal sealed class LogFile {
 		private readonly string path;
 		private LogFile(string path) { this.path = path; }
-		public static LogFile I(string path) { return new LogFile(path); }
-		public void u(int level, string message) {
+		public static LogFile Open(string path) { return new LogFile(path); }
+		public void Write(int level, string message) {
 			File.AppendAllText(path, DateTime.Now.ToString("s", CultureInfo.InvariantCulture) + " [" + level + "] " + message + Environment.NewLine);
 		}
 	}

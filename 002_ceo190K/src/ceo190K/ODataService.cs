@@ -996,7 +996,7 @@ namespace ceo190K {
                 }
                 protected internal void D(int level, string message) {
                     if(!AL.IsNullOrEmpty(dfv.nU("logfile")) && !AL.IsNullOrEmpty(dfv.nU("verbosity")) && AL.ParseInt(dfv.nU("verbosity"),1) >= level) {
-                        LogFile.I(dfv.nU("logfile")).u(AL.ParseInt(dfv.nU("verbosity"),1),message);
+                        LogFile.Open(dfv.nU("logfile")).Write(AL.ParseInt(dfv.nU("verbosity"),1),message);
                     }
                 }
             }
