@@ -372,7 +372,7 @@ namespace ceo190K {
 				}
 				string type = AL.DefaultIfEmpty(row.nX("DataTypeName"), "string");
 				bool key = AL.ParseBool(row.nX("IsKey"), false);
-				columns.Add(new ColumnInfo(columns.Count, null, GetCatalogName(), GetSchemaName(), table, null, row.nX("ColumnName"), null, DataTypeNames.A(type), AL.ParseInt(row.nX("ColumnSize"), 0),
+				columns.Add(new ColumnInfo(columns.Count, null, GetCatalogName(), GetSchemaName(), table, null, row.nX("ColumnName"), null, DataTypeNames.DataType(type), AL.ParseInt(row.nX("ColumnSize"), 0),
 					AL.ParseInt(row.nX("NumericPrecision"), 0), AL.ParseInt(row.nX("NumericScale"), 0), type, false, true, false, AL.ParseBool(row.nX("IsNullable"), true), AL.ParseBool(row.nX("IsReadOnly"), false), key, false,
 					row.nX("Description"), AL.IsNullOrEmpty(row.nX("References")) ? null : row.nX("References"), extra));
 			}

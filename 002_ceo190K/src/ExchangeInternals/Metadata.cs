@@ -33,7 +33,7 @@ namespace ceo190K {
 					values.Add(key, extraInfo.Get(key));
 				}
 			}
-			return new ColumnInfo(ordinal, null, catalog, schema, table, table, name, name, DataTypeNames.A(typeName), AL.ParseInt(size, 0), 0, 0, typeName,
+			return new ColumnInfo(ordinal, null, catalog, schema, table, table, name, name, DataTypeNames.DataType(typeName), AL.ParseInt(size, 0), 0, 0, typeName,
 				isGenerated, false, AL.ParseBool(hidden, false), isNullable, isReadonly, isKey, isAutoIncrement, description, reference, values);
 		}
 
@@ -78,7 +78,7 @@ namespace ceo190K {
 
 	/// <summary>The engine's data types and the type names the metadata tables write.</summary>
 	internal static class DataTypeNames {
-		public static string tz(int dataType) {
+		public static string TypeName(int dataType) {
 			switch (dataType) {
 				case ColumnInfo.DATA_TYPE_BOOLEAN: return "boolean";
 				case ColumnInfo.DATA_TYPE_INTEGER: return "int";
@@ -91,7 +91,7 @@ namespace ceo190K {
 			}
 		}
 
-		public static int A(string typeName) {
+		public static int DataType(string typeName) {
 			switch ((typeName ?? "").ToLowerInvariant()) {
 				case "boolean": case "bool": return ColumnInfo.DATA_TYPE_BOOLEAN;
 				case "int": case "integer": return ColumnInfo.DATA_TYPE_INTEGER;

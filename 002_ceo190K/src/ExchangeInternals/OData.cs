@@ -49,7 +49,7 @@ namespace ceo190K {
 	internal static class EdmTypes {
 		/// <summary>The EDM type of a SQL type name.</summary>
 		public static string p(string typeName) {
-			return S(DataTypeNames.A(typeName));
+			return S(DataTypeNames.DataType(typeName));
 		}
 
 		/// <summary>The EDM type of a data type.</summary>

@@ -212,7 +212,7 @@ namespace ceo190K {
 
 		/// <summary>The SQL type name of a data type.</summary>
 		public static string Q(int dataType) {
-			return DataTypeNames.tz(dataType);
+			return DataTypeNames.TypeName(dataType);
 		}
 
 		/// <summary>A name cut to 127 characters.</summary>

@@ -1190,7 +1190,7 @@ namespace ceo190K {
 				condition = AL.IsNullOrEmpty(dataTypeName);
 				if (condition)
 				{
-					dataTypeName = DataTypeNames.tz(dataType);
+					dataTypeName = DataTypeNames.TypeName(dataType);
 				}
 				row.yh("DataTypeName", dataTypeName);
 				// A size, scale or precision of -1 means unknown, and the cell is left unset
