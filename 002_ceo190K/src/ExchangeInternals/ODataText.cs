@@ -138,14 +138,14 @@ namespace ceo190K {
 		public string l = "";
 	}
 
-	/// <summary>The parts of a multipart (batch) response: m takes the body, T() splits it, p counts, T(i) gives a part.</summary>
+	/// <summary>The parts of a multipart (batch) response: SetBody takes the body, Split splits it, Count counts, GetPart gives a part.</summary>
 	internal class MultipartParts {
 		private string body = "";
 		private readonly List<string> parts = new List<string>();
 
-		public void m(string text) { body = text ?? ""; }
+		public void SetBody(string text) { body = text ?? ""; }
 
-		public void T() {
+		public void Split() {
 			parts.Clear();
 			int lineEnd = body.IndexOf("\r\n", StringComparison.Ordinal);
 			string first = (lineEnd < 0 ? body : body.Substring(0, lineEnd)).Trim();
@@ -162,8 +162,8 @@ namespace ceo190K {
 				if (nested >= 0 && text.IndexOf("multipart/mixed", StringComparison.OrdinalIgnoreCase) >= 0) {
 					int start = text.IndexOf("\r\n\r\n", StringComparison.Ordinal);
 					MultipartParts inner = new MultipartParts();
-					inner.m(start < 0 ? "" : text.Substring(start + 4));
-					inner.T();
+					inner.SetBody(start < 0 ? "" : text.Substring(start + 4));
+					inner.Split();
 					parts.AddRange(inner.parts);
 					continue;
 				}
@@ -171,8 +171,8 @@ namespace ceo190K {
 			}
 		}
 
-		public int p() { return parts.Count; }
-		public string T(int index) { return parts[index]; }
+		public int Count() { return parts.Count; }
+		public string GetPart(int index) { return parts[index]; }
 	}
 
 	/// <summary>

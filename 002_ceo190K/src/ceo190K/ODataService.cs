@@ -473,14 +473,14 @@ namespace ceo190K {
                     SentRequest response = SendRequest(url,postData,request,null,"POST",true,"");
                     string body = response.F;
                     MultipartParts parts = new MultipartParts();
-                    parts.m(body);
-                    parts.T();
+                    parts.SetBody(body);
+                    parts.Split();
 
                     string format = "";
                     ObjectList contents = new ObjectList();
 
-                    for(int index = 0; index < parts.p(); index++) {
-                        string part = AL.QX(parts.T(index));
+                    for(int index = 0; index < parts.Count(); index++) {
+                        string part = AL.QX(parts.GetPart(index));
                         string[] lines = AL.Split(part,"\r\n");
                         for(int line = 0; line < lines.Length; line++) {
                             if (format.Equals("") &&  lines[line].ToLower().StartsWith("content-type:")) {
