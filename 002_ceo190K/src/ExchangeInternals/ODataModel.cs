@@ -101,7 +101,7 @@ namespace ceo190K {
 		void te(char[] buffer, int offset, int count);
 	}
 
-	/// <summary>Decodes bytes of a charset into characters and hands them on (m), keeping a split character for the next chunk.</summary>
+	/// <summary>Decodes bytes of a charset into characters and hands them on (Decode), keeping a split character for the next chunk.</summary>
 	internal class CharsetDecoder {
 		private readonly Decoder decoder;
 		private readonly ICharSink sink;
@@ -117,7 +117,7 @@ namespace ceo190K {
 			this.sink = sink;
 		}
 
-		public void m(byte[] buffer, int offset, int count) {
+		public void Decode(byte[] buffer, int offset, int count) {
 			char[] chars = new char[decoder.GetCharCount(buffer, offset, count)];
 			int length = decoder.GetChars(buffer, offset, count, chars, 0);
 			if (length > 0) {

@@ -341,7 +341,7 @@ namespace ceo190K {
           // Content-Type header left in place. A later header cannot change it.
           decoder = new CharsetDecoder(charset, this);
         }
-        decoder.m(buffer, 0, length);
+        decoder.Decode(buffer, 0, length);
         // The parser is only driven while the reader does not report itself done.
         if (!reader.ga()) {
           parser.j();
