@@ -173,7 +173,7 @@ namespace ceo190K {
 			List<string> codes = new List<string>();
 			for (int i = 1; i <= s.ns("messagepath"); i++) messages.Add(s.nX("messagepath#" + i));
 			for (int i = 1; i <= s.ns("codepath"); i++) codes.Add(s.nX("codepath#" + i));
-			string message = ResponseErrors.l(text, responseContentType.ToLower().Contains("json") ? "JSON" : "XML", "", "", AL.Qb(messages.ToArray()), AL.Qb(codes.ToArray()), null);
+			string message = ResponseErrors.l(text, responseContentType.ToLower().Contains("json") ? "JSON" : "XML", "", "", AL.JoinPaths(messages.ToArray()), AL.JoinPaths(codes.ToArray()), null);
 			return AL.IsNullOrEmpty(message) ? text : message;
 		}
 

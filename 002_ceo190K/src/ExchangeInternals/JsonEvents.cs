@@ -71,7 +71,7 @@ namespace ceo190K {
 					i = close + 1;
 					Frame top = Top();
 					if (top != null && top.isObject && top.expectKey) {
-						top.key = AL.tz(raw, true);
+						top.key = AL.JsonUnescape(raw, true);
 						top.expectKey = false;
 						Start(top.key);
 					} else {

@@ -215,7 +215,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>All the bytes of a source.</summary>
-		public static byte[] T(IByteSource source) {
+		public static byte[] ReadAllBytes(IByteSource source) {
 			using (Stream stream = source.Open())
 			using (MemoryStream copy = new MemoryStream()) {
 				stream.CopyTo(copy);
@@ -224,7 +224,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>Bytes as base64.</summary>
-		public static string fN(byte[] bytes) {
+		public static string ToBase64(byte[] bytes) {
 			return System.Convert.ToBase64String(bytes);
 		}
 	}

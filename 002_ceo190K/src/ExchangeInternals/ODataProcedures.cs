@@ -48,7 +48,7 @@ namespace ceo190K {
 			string name = row.nX("name");
 			string title = AL.DefaultIfEmpty(row.nX("title"), name);
 			if (!seenNames.Contains(title) && !AL.IsNullOrEmpty(kind) && (kind.Equals("EntitySet") || kind.Equals("Singleton"))) {
-				dcy.Ul("TableName", bL(useSimpleNames ? AL.fi(title) : title));
+				dcy.Ul("TableName", bL(useSimpleNames ? AL.LastNamePart(title) : title));
 				dcy.Ul("other:TableRealName", name);
 				string href = row.nX("href");
 				if (AL.IsNullOrEmpty(href)) {

@@ -35,7 +35,7 @@ namespace ceo190K {
 			dcy = context;
 			w = new OperationItem();
 			AL.CopyAttributes(context.qa(), w, false);
-			AL.Oh(w, ODataErrorPaths.r, ODataErrorPaths.g);
+			AL.SetErrorPaths(w, ODataErrorPaths.r, ODataErrorPaths.g);
 			ddd = (ExchangeDataConnection)context.nn("connection");
 			if (!AL.IsNullOrEmpty(ddd.GetConnectionProperty("DateTimeFormat"))) dateTimeFormat = ddd.GetConnectionProperty("DateTimeFormat");
 			if (!AL.IsNullOrEmpty(ddd.GetConnectionProperty("DateFormat"))) dateFormat = ddd.GetConnectionProperty("DateFormat");
@@ -76,7 +76,7 @@ namespace ceo190K {
 		}
 
 		protected internal double W() {
-			return AL.T(GetODataVersion(), 3, CultureInfo.InvariantCulture);
+			return AL.ParseDouble(GetODataVersion(), 3, CultureInfo.InvariantCulture);
 		}
 
 		protected internal void S(OperationItem state) {

@@ -11,7 +11,7 @@ namespace ceo190K {
 	/// <summary>The string and number helpers of the OData layer.</summary>
 	internal static partial class AL {
 		/// <summary>A JSON string's text with its escapes read (decode), else as it is.</summary>
-		public static string tz(string text, bool decode) {
+		public static string JsonUnescape(string text, bool decode) {
 			if (!decode || text == null || text.IndexOf('\\') < 0) {
 				return text;
 			}
@@ -42,28 +42,28 @@ namespace ceo190K {
 		}
 
 		/// <summary>A comma list as its items (trimmed when asked).</summary>
-		public static string[] mm(string list, bool trim) {
+		public static string[] SplitCommaList(string list, bool trim) {
 			return Split(list ?? "", trim, ',');
 		}
 
 		/// <summary>A text with its XML entities read.</summary>
-		public static string fe(string value) {
+		public static string DecodeXmlEntities(string value) {
 			return value == null ? null : WebUtility.HtmlDecode(value);
 		}
 
 		/// <summary>A number, or the default when the text is not one.</summary>
-		public static double T(string value, double defaultValue, IFormatProvider culture) {
+		public static double ParseDouble(string value, double defaultValue, IFormatProvider culture) {
 			double result;
 			return double.TryParse(value, NumberStyles.Float, culture, out result) ? result : defaultValue;
 		}
 
 		/// <summary>A number with at most the given decimals.</summary>
-		public static double P(string value, int decimals, IFormatProvider culture) {
+		public static double ParseRounded(string value, int decimals, IFormatProvider culture) {
 			return Math.Round(double.Parse(value.Trim(), NumberStyles.Float, culture), decimals);
 		}
 
 		/// <summary>Paths as one comma list.</summary>
-		public static string Qb(string[] paths) {
+		public static string JoinPaths(string[] paths) {
 			return string.Join(",", paths ?? new string[0]);
 		}
 
@@ -76,31 +76,31 @@ namespace ceo190K {
 		}
 
 		/// <summary>A part of a multipart body without its leading and trailing line breaks.</summary>
-		public static string QX(string part) {
+		public static string TrimLineBreaks(string part) {
 			return (part ?? "").Trim('\r', '\n');
 		}
 
 		/// <summary>Bytes as UTF-8 text.</summary>
-		public static string Oq(byte[] bytes, int offset, int count) {
+		public static string Utf8Text(byte[] bytes, int offset, int count) {
 			return Encoding.UTF8.GetString(bytes, offset, count);
 		}
 	}
 
 	internal static partial class AL {
 		/// <summary>A qualified name's last part.</summary>
-		public static string fi(string name) {
+		public static string LastNamePart(string name) {
 			int dot = Math.Max(name.LastIndexOf('.'), name.LastIndexOf('/'));
 			return dot < 0 ? name : name.Substring(dot + 1);
 		}
 
 		/// <summary>Whether a text is a whole number.</summary>
-		public static bool Mc(string value) {
+		public static bool IsWholeNumber(string value) {
 			long number;
 			return long.TryParse(value, NumberStyles.Integer, CultureInfo.InvariantCulture, out number);
 		}
 
 		/// <summary>Gives a request the paths where a response carries its error message and code (messagepath#, codepath#).</summary>
-		public static void Oh(OperationItem input, string[] messagePaths, string[] codePaths) {
+		public static void SetErrorPaths(OperationItem input, string[] messagePaths, string[] codePaths) {
 			if (input.ns("messagepath") > 0) {
 				return;
 			}
@@ -192,7 +192,7 @@ namespace ceo190K {
 
 		private static string First(Dictionary<string, string> values, string paths) {
 			string value;
-			foreach (string path in AL.mm(paths, true)) {
+			foreach (string path in AL.SplitCommaList(paths, true)) {
 				if (values.TryGetValue(path, out value) && !AL.IsNullOrEmpty(value)) {
 					return value;
 				}
@@ -358,28 +358,23 @@ namespace ceo190K {
 	}
 
 	internal static partial class AL {
-		/// <summary>Whether two texts are equal, ignoring case.</summary>
-		public static bool tL(string a, string b) {
-			return string.Equals(a, b, StringComparison.OrdinalIgnoreCase);
-		}
-
 		/// <summary>A value percent-encoded as OAuth 1.0 signs it (RFC 3986).</summary>
-		public static string fO(string value) {
+		public static string PercentEncode(string value) {
 			return Uri.EscapeDataString(value ?? "");
 		}
 
 		/// <summary>The extension of a file path.</summary>
-		public static string MM(string path) {
+		public static string FileExtension(string path) {
 			return Path.GetExtension(path ?? "");
 		}
 
 		/// <summary>A text in lower case.</summary>
-		public static string MP(string value) {
+		public static string ToLower(string value) {
 			return (value ?? "").ToLowerInvariant();
 		}
 
 		/// <summary>The MD5 hash of bytes.</summary>
-		public static byte[] QM(byte[] bytes) {
+		public static byte[] Md5(byte[] bytes) {
 			using (MD5 md5 = MD5.Create()) {
 				return md5.ComputeHash(bytes);
 			}

@@ -121,7 +121,7 @@ namespace ceo190K {
 		/// <summary>The aggregate functions sent to the service: the AggregationFormulas setting, else the defaults.</summary>
 		public static string[] Y(IDataConnection connection) {
 			string formulas = connection.GetConnectionProperty("AggregationFormulas");
-			return AL.IsNullOrEmpty(formulas) ? dcu : AL.mm(formulas, true);
+			return AL.IsNullOrEmpty(formulas) ? dcu : AL.SplitCommaList(formulas, true);
 		}
 
 		private static string Source(IDataConnection connection, string url) {

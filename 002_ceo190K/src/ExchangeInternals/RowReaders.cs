@@ -171,7 +171,7 @@ namespace ceo190K {
 			string path = aio.ToString();
 			if (hasValue) {
 				string text = u.ToString();
-				Value(path, parser.quoted || text != "null" ? AL.tz(text, true) : null);
+				Value(path, parser.quoted || text != "null" ? AL.JsonUnescape(text, true) : null);
 				hasValue = false;
 			}
 			if (name.Length > 0 && path.Length > 0) {

@@ -67,7 +67,7 @@ namespace ceo190K {
 			return Uri.EscapeDataString(value ?? "");
 		}
 		/// <summary>A number read from text (invariant culture), or the default when it is empty or no number.</summary>
-		public static double C(string value, double defaultValue) {
+		public static double ParseDouble(string value, double defaultValue) {
 			double number;
 			return double.TryParse(value, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, out number) ? number : defaultValue;
 		}

@@ -36,7 +36,7 @@ internal class GraphJsonProcedure:ODataRequestBuilder,IOperation{
   
   public virtual void E(){
     OperationItem input=w;
-  	AL.Oh(input, ODataErrorPaths.r, ODataErrorPaths.g);
+  	AL.SetErrorPaths(input, ODataErrorPaths.r, ODataErrorPaths.g);
 
     HttpRequestSettings request = new HttpRequestSettings(input);
 

@@ -85,8 +85,8 @@ namespace ceo190K
                         if (!fe)
                         {
                             String file = arrA[1].Substring(1);
-                            Byte[] FileBytes = AL.T((IByteSource)AL.A(dcy, file));
-                            attJSON = attJSON + AL.fN(FileBytes);
+                            Byte[] FileBytes = AL.ReadAllBytes((IByteSource)AL.A(dcy, file));
+                            attJSON = attJSON + AL.ToBase64(FileBytes);
                         }
                         else
                         {

@@ -75,7 +75,7 @@ namespace ceo190K {
 			}
 		}
 		public static string x(string content) {
-			return AL.fN(AL.QM(Encoding.ASCII.GetBytes(content)));
+			return AL.ToBase64(AL.Md5(Encoding.ASCII.GetBytes(content)));
 		}
 		public static HttpRequestSettings r(OperationContext context) {
 			OperationItem settings = context.qa();

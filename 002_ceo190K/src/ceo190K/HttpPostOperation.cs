@@ -19,7 +19,7 @@ namespace ceo190K {
 		}
 		protected override void ct(OperationContext context) {
 			string method = context.nU("method");
-			bool check = !AL.tL(method, "POST") || !AL.IsMacOS();
+			bool check = !AL.EqualsIgnoreCase(method, "POST") || !AL.IsMacOS();
 			if (!check) {
 				AL.UsePlatformHttpClient(context, null);
 			}
@@ -61,7 +61,7 @@ namespace ceo190K {
 							check = !value.StartsWith("file:///");
 							if (!check) {
 								try {
-									client.Q(name, AL.T((IByteSource)new FileByteSource(StringHelpers.Substring(value, "file:///".Length))));
+									client.Q(name, AL.ReadAllBytes((IByteSource)new FileByteSource(StringHelpers.Substring(value, "file:///".Length))));
 								}
 								catch (Exception ) {
 									throw new WrappedOperationException("Unable to open the file.");
@@ -86,7 +86,7 @@ namespace ceo190K {
 							body.Append("=");
 							check = AL.IsNullOrEmpty(version) || !version.Equals("1.0");
 							if (!check) {
-								body.Append(AL.fO(value));
+								body.Append(AL.PercentEncode(value));
 							}
 							else {
 								body.Append(AL.EscapeUrl(value));
@@ -108,7 +108,7 @@ namespace ceo190K {
 				else {
 					check = !AL.IsNullOrEmpty(contentType);
 					if (!check) {
-						check = !AL.tL(method, "POST");
+						check = !AL.EqualsIgnoreCase(method, "POST");
 						if (!check) {
 							contentType = "application/x-www-form-urlencoded";
 						}
@@ -121,7 +121,7 @@ namespace ceo190K {
 					if (!check) {
 						check = AL.IsNullOrEmpty(version) || !version.Equals("1.0");
 						if (!check) {
-							body.Append(AL.fO(postData));
+							body.Append(AL.PercentEncode(postData));
 						}
 						else {
 							body.Append(AL.EscapeUrl(postData));
@@ -168,7 +168,7 @@ namespace ceo190K {
 			context.Uw(method + " to " + context.nU("url"), content);
 		}
 		private static string GuessContentType(string path) {
-			string extension = AL.MP(AL.DefaultIfEmpty(AL.MM(path), ""));
+			string extension = AL.ToLower(AL.DefaultIfEmpty(AL.FileExtension(path), ""));
 			string type;
 			bool check = !extension.Equals(".txt");
 			if (!check) {

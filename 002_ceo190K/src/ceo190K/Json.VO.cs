@@ -90,7 +90,7 @@ namespace ceo190K {
 				if (h.X() == NoValueMode)
 					q = null;
 				else if (h.X() == DecodeValueMode)
-					q = AL.tz(text, true);
+					q = AL.JsonUnescape(text, true);
 				else
 					q = text;
 				if (!structure.j())

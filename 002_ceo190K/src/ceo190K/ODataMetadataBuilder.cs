@@ -269,7 +269,7 @@ namespace ceo190K {
                         // A view name is the resolved parent table, an underscore and the
                         // navigation property name, for example Orders_Customer.
                         string viewName = this.ResolveTableName(link.K) + "_" + navProperty.P;
-                        viewName = ODataRequestBuilder.bL(useSimpleNames ? AL.fi(viewName) : viewName);
+                        viewName = ODataRequestBuilder.bL(useSimpleNames ? AL.LastNamePart(viewName) : viewName);
                         SimpleList<ODataColumn> columns = new SimpleList<ODataColumn>();
                         // The navigation property's own namespace is used when present, and
                         // otherwise the parent entity's namespace.
@@ -692,7 +692,7 @@ namespace ceo190K {
             string size = AL.IsNullOrEmpty(defaultSize) ? "" : defaultSize;
             if (!AL.IsNullOrEmpty(configuredSize)) {
                 size = configuredSize;
-            } else if (!AL.IsNullOrEmpty(maxLength) && AL.Mc(maxLength)) {
+            } else if (!AL.IsNullOrEmpty(maxLength) && AL.IsWholeNumber(maxLength)) {
                 size = maxLength;
             } else if (dataType.EndsWith("Edm.Time") || dataType.EndsWith("Edm.TimeOfDay")) {
                 size = "60";

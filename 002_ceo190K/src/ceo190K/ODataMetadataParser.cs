@@ -338,10 +338,10 @@ namespace ceo190K {
                     string versionText = B.B("DataServiceVersion");
                     string maxVersionText = B.B("MaxDataServiceVersion");
                     if (!AL.IsNullOrEmpty(versionText)) {
-                        dataServiceVersion = AL.T(versionText, dataServiceVersion, System.Globalization.CultureInfo.InvariantCulture);
+                        dataServiceVersion = AL.ParseDouble(versionText, dataServiceVersion, System.Globalization.CultureInfo.InvariantCulture);
                     }
                     if (!AL.IsNullOrEmpty(maxVersionText)) {
-                        maxDataServiceVersion = AL.T(maxVersionText, maxDataServiceVersion, System.Globalization.CultureInfo.InvariantCulture);
+                        maxDataServiceVersion = AL.ParseDouble(maxVersionText, maxDataServiceVersion, System.Globalization.CultureInfo.InvariantCulture);
                     }
                     if (dataServiceVersion > dga) {
                         dga = dataServiceVersion;

@@ -95,7 +95,7 @@ namespace ceo190K
 
         public void j(string value)
         {
-            this.odataVersion = AL.C(value, this.odataVersion);
+            this.odataVersion = AL.ParseDouble(value, this.odataVersion);
         }
 
         public void Y(TableColumns value)

@@ -432,7 +432,7 @@ namespace ceo190K {
         private void ConfigureJson(OperationContext settings) {
             string[] collections = null;
             if (!AL.IsNullOrEmpty(settings.nU("collections"))) {
-                collections = AL.mm(settings.nU("collections"), true);
+                collections = AL.SplitCommaList(settings.nU("collections"), true);
             }
             OrderedNameMap map = new OrderedNameMap();
             OrderedNameMap collectionMap = new OrderedNameMap();
@@ -624,7 +624,7 @@ namespace ceo190K {
             this.xmlReader.I(false);
             string[] collections = null;
             if (!AL.IsNullOrEmpty(settings.nU("collections"))) {
-                collections = AL.mm(settings.nU("collections"), true);
+                collections = AL.SplitCommaList(settings.nU("collections"), true);
             }
             OrderedNameMap map = new OrderedNameMap();
             OrderedNameMap collectionMap = new OrderedNameMap();

@@ -128,7 +128,7 @@ namespace ceo190K {
                             }
                         } 
                         dfv.qX().nv(true);
-                        dfv.qX().yh("count", AL.Oq(body,offset,body.Length - offset));
+                        dfv.qX().yh("count", AL.Utf8Text(body,offset,body.Length - offset));
                         dfv.qP();
                     }
                 }
@@ -480,7 +480,7 @@ namespace ceo190K {
                     ObjectList contents = new ObjectList();
 
                     for(int index = 0; index < parts.Count(); index++) {
-                        string part = AL.QX(parts.GetPart(index));
+                        string part = AL.TrimLineBreaks(parts.GetPart(index));
                         string[] lines = AL.Split(part,"\r\n");
                         for(int line = 0; line < lines.Length; line++) {
                             if (format.Equals("") &&  lines[line].ToLower().StartsWith("content-type:")) {
@@ -501,7 +501,7 @@ namespace ceo190K {
                         ODataResponseReader reader = new ODataResponseReader(dfv);
                         reader.yG(format);
                         string content = (string)contents.Get(index);
-                        string error = ResponseErrors.l(content,format,"","", AL.Qb(ODataErrorPaths.r), AL.Qb(ODataErrorPaths.g), null);
+                        string error = ResponseErrors.l(content,format,"","", AL.JoinPaths(ODataErrorPaths.r), AL.JoinPaths(ODataErrorPaths.g), null);
 
                         if(!AL.IsNullOrEmpty(error) && continueOnError) {
                             dfv.Ul("error_message",error);
@@ -982,7 +982,7 @@ namespace ceo190K {
                         if(StringHelpers.EqualsIgnoreCase(version,"auto")) {
                             dga = -1d;
                         }else{
-                            dga = AL.P(version,3,CultureInfo.GetCultureInfo("en-US"));
+                            dga = AL.ParseRounded(version,3,CultureInfo.GetCultureInfo("en-US"));
                         }
                         D(8, "Detected ODataVersion set to: " + (dga == -1 ? "Auto" : dga.ToString()));
                     }

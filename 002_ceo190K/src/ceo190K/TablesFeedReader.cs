@@ -617,24 +617,24 @@ namespace ceo190K {
 					FeedTableEntry entity = entities.W();
 					p = !currentPath.ToLower().Equals("/json/value/name") && !currentPath.ToLower().Equals("/json/value/tablename");
 					if (!p) {
-						entity.G = AL.tz(this.textBuffer, true);
+						entity.G = AL.JsonUnescape(this.textBuffer, true);
 					} else {
 						p = !currentPath.ToLower().Equals("/json/value/title");
 						if (!p) {
-							entity.N = AL.tz(this.textBuffer, true);
+							entity.N = AL.JsonUnescape(this.textBuffer, true);
 						} else {
 							p = !currentPath.ToLower().Equals("/json/value/kind");
 							if (!p) {
-								entity.O = AL.tz(this.textBuffer, true);
+								entity.O = AL.JsonUnescape(this.textBuffer, true);
 							} else {
 								p = !currentPath.ToLower().Equals("/json/value/url");
 								if (!p) {
-									string url = AL.tz(this.textBuffer, true);
+									string url = AL.JsonUnescape(this.textBuffer, true);
 									p = url.StartsWith("http");
 									if (!p) {
 										url = J + url;
 									}
-									entity.P = AL.tz(url, true);
+									entity.P = AL.JsonUnescape(url, true);
 								}
 							}
 						}
@@ -645,7 +645,7 @@ namespace ceo190K {
 					p = !currentPath.ToLower().Equals("/json/d/entitysets") && !currentPath.ToLower().Equals("/json/entitysets") || !name.Equals("");
 					if (!p) {
 						FeedTableEntry entity = entities.W();
-						entity.G = AL.tz(this.textBuffer, true);
+						entity.G = AL.JsonUnescape(this.textBuffer, true);
 						entity.P = J + entity.G;
 					}
 				}
@@ -669,8 +669,8 @@ namespace ceo190K {
 			try {
 				bool p = !(lastError == null);
 				if (!p) {
-					// Values go through AL.fe before being stored in the row.
-					value = AL.fe(value);
+					// Values go through AL.DecodeXmlEntities before being stored in the row.
+					value = AL.DecodeXmlEntities(value);
 					dfv.Ul(key, value);
 				}
 			} catch (Exception e) {
@@ -688,7 +688,7 @@ namespace ceo190K {
 			try {
 				bool p = !(lastError == null);
 				if (!p) {
-					value = AL.fe(value);
+					value = AL.DecodeXmlEntities(value);
 					dfv.ct(key, value, position);
 				}
 			} catch (Exception e) {

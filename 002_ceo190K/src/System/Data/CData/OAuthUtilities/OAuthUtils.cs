@@ -540,7 +540,7 @@ namespace System.Data.CData.OAuthUtilities {
 					byte[] SignatureString = AL.Qv(ConsumerSecret + "&" + EncodedTokenSecret);
 	
 					try{
-						AddParamIfMissing("oauth_signature", AL.fN(HmacSha1.ComputeMac(HashAlgorithm.Create("SHA1"), HmacSha1.PrepareKey(HashAlgorithm.Create("SHA1"), SignatureString), HttpString)));
+						AddParamIfMissing("oauth_signature", AL.ToBase64(HmacSha1.ComputeMac(HashAlgorithm.Create("SHA1"), HmacSha1.PrepareKey(HashAlgorithm.Create("SHA1"), SignatureString), HttpString)));
 					}
 					catch(Exception) {
 						throw OAuthErrors.E("OAuthException", "Cryptographic packages not available, unable to compute HMAC.", new object[0]);
@@ -549,7 +549,7 @@ namespace System.Data.CData.OAuthUtilities {
 				else if(SignatureMethod == HMAC_SHA256) {
 					byte[] SignatureString = AL.Qv(ConsumerSecret + "&" + EncodedTokenSecret);
 					try {
-						AddParamIfMissing("oauth_signature", AL.fN(HmacSha1.ComputeMac(HashAlgorithm.Create("SHA-256"), HmacSha1.PrepareKey(HashAlgorithm.Create("SHA-256"), SignatureString), HttpString)));
+						AddParamIfMissing("oauth_signature", AL.ToBase64(HmacSha1.ComputeMac(HashAlgorithm.Create("SHA-256"), HmacSha1.PrepareKey(HashAlgorithm.Create("SHA-256"), SignatureString), HttpString)));
 					}
 					catch(Exception) {
 						throw OAuthErrors.E("OAuthException", "Cryptographic packages not available, unable to compute HMAC.", new object[0]);
@@ -572,7 +572,7 @@ namespace System.Data.CData.OAuthUtilities {
 						Signature = Signer.p();
 					}
 					try {
-						AddParamIfMissing("oauth_signature", AL.fN(Signature));
+						AddParamIfMissing("oauth_signature", AL.ToBase64(Signature));
 					}
 					catch(Exception) {
 						throw OAuthErrors.E("OAuthException", "Unable to set the oauth signature.", new object[0]);
@@ -1159,7 +1159,7 @@ namespace System.Data.CData.OAuthUtilities {
 			// 1.0 and 2.0 use different percent-encoders, so the same value may encode differently
 			// per version.
 			if (version == OAUTH_VERSION_1) {
-				return AL.fO(value);
+				return AL.PercentEncode(value);
 			}
 			return AL.EscapeUrl(value);
 		}
