@@ -244,7 +244,7 @@ namespace ceo190K {
 			if (owner == null) {
 				throw GraphResources.K("500", "Column {0} is required", "MessageId");
 			}
-			string content = !AL.IsNullOrEmpty(w.nX("LocalFile")) ? AL.ToBase64(AL.ReadAllBytes(AL.A(dcy, w.nX("LocalFile")))) : w.nX("ContentBytes");
+			string content = !AL.IsNullOrEmpty(w.nX("LocalFile")) ? AL.ToBase64(AL.ReadAllBytes(AL.FileSource(dcy, w.nX("LocalFile")))) : w.nX("ContentBytes");
 			Dictionary<string, object> body = new Dictionary<string, object> { { "@odata.type", "#microsoft.graph.fileAttachment" }, { "name", AL.DefaultIfEmpty(w.nX("FileName"), Path.GetFileName(w.nX("LocalFile"))) }, { "contentBytes", content } };
 			g = w.nX("url") + O + owner + "/attachments";
 			M = new JavaScriptSerializer().Serialize(body);

@@ -152,21 +152,21 @@ namespace ceo190K {
 
 	internal static partial class AL {
 		/// <summary>A one-time value for a request (a GUID without dashes).</summary>
-		public static string K() { return Guid.NewGuid().ToString("N"); }
+		public static string NewNonce() { return Guid.NewGuid().ToString("N"); }
 
 		/// <summary>Percent-encodes a value (RFC 3986), with upper-case hex when asked.</summary>
-		public static string tO(string value, bool upper) {
+		public static string PercentEncode(string value, bool upper) {
 			string encoded = Uri.EscapeDataString(value ?? "");
 			return upper ? encoded : System.Text.RegularExpressions.Regex.Replace(encoded, "%[0-9A-F]{2}", m => m.Value.ToLowerInvariant());
 		}
 
 		/// <summary>A percent-encoded value read back.</summary>
-		public static string fQ(string value) { return Uri.UnescapeDataString(value ?? ""); }
+		public static string PercentDecode(string value) { return Uri.UnescapeDataString(value ?? ""); }
 
 		/// <summary>Text as UTF-8 bytes.</summary>
-		public static byte[] Qv(string value) { return Encoding.UTF8.GetBytes(value ?? ""); }
+		public static byte[] Utf8Bytes(string value) { return Encoding.UTF8.GetBytes(value ?? ""); }
 
 		/// <summary>Text as base64 (of its UTF-8 bytes).</summary>
-		public static string fP(string value) { return Convert.ToBase64String(Qv(value)); }
+		public static string Utf8Base64(string value) { return Convert.ToBase64String(Utf8Bytes(value)); }
 	}
 }

@@ -210,7 +210,7 @@ namespace ceo190K {
 
 	internal static partial class AL {
 		/// <summary>A file an operation names, as a source of bytes.</summary>
-		public static IByteSource A(OperationContext context, string path) {
+		public static IByteSource FileSource(OperationContext context, string path) {
 			return new FileByteSource(path);
 		}
 

@@ -68,7 +68,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>Whether a text holds another (ignoring case when asked).</summary>
-		public static bool j(string text, string part, bool ignoreCase) {
+		public static bool Contains(string text, string part, bool ignoreCase) {
 			if (text == null || part == null) {
 				return false;
 			}

@@ -97,7 +97,7 @@ namespace ceo190K {
 			}
 			return defaultValue;
 		}
-		public static int Mr(string value) {
+		public static int ToInt(string value) {
 			return int.Parse(value.Trim(), CultureInfo.InvariantCulture);
 		}
 		public static bool IsDigits(string value) {
@@ -124,11 +124,11 @@ namespace ceo190K {
 			return System.Security.SecurityElement.Escape(value ?? "");
 		}
 		/// <summary>The output name of a column: its name, empty when there is none.</summary>
-		public static string fb(string name) {
+		public static string ColumnOutputName(string name) {
 			return name ?? "";
 		}
 		/// <summary>A trimmed setting; with trimSlash a trailing '/' is dropped too.</summary>
-		public static string tg(string value, bool trimSlash) {
+		public static string TrimSetting(string value, bool trimSlash) {
 			value = (value ?? "").Trim();
 			return trimSlash ? value.TrimEnd('/') : value;
 		}
@@ -232,7 +232,7 @@ namespace ceo190K {
 		public static byte[] FromBase64(string base64) {
 			return Convert.FromBase64String(base64 ?? "");
 		}
-		public static void k(OperationContext context, byte[] data, string path) {
+		public static void WriteFile(OperationContext context, byte[] data, string path) {
 			File.WriteAllBytes(path, data);
 		}
 		/// <summary>Whether this runs on macOS, where requests go through the platform's HTTP client.</summary>

@@ -254,7 +254,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
       r.yh("nextpage", rowIndex+"");
       
       if(includeContent && next.Length>3){//we only have this information where we lie on the services to do it so a findfolders op
-        this.page=AL.Mr(next[3]);
+        this.page=AL.ToInt(next[3]);
         // In content mode the offset sent is derived from the page number: page 2 gives 250.
         r.yh("nextpage", (maxPageSize*(this.page-1))+"");
       }else{
@@ -274,7 +274,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
       }
       r.yh("pagesize",pageSize+"");
     }else if(!AL.IsNullOrEmpty(y.GetConnectionProperty("pagesize"))){
-      pageSize=AL.Mr(y.GetConnectionProperty("pagesize"));
+      pageSize=AL.ToInt(y.GetConnectionProperty("pagesize"));
       // With limit 100, pagesize 40 and rowIndex 80, pageSize becomes 20, so the request stops
       // exactly at the limit.
       if(limit>0 && (pageSize+rowIndex)>limit){
@@ -409,13 +409,13 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
             if(response.x(name)>1){
               ObjectList values=response.u(name);
               foreach(var item in values){             
-                  context.Ul(AL.fb(column+"#"),item.ToString());
+                  context.Ul(AL.ColumnOutputName(column+"#"),item.ToString());
               }
             }else{
 	            //as we use a select * - return any with an ex_ prefix also (has been seen coming back where you get the category values back as well as the categories collection
 	            int recurringIndex=ExchangeProcedureBase.m(v,column);
 	            if (recurringIndex > -1) { value = ResolveRecurringValue(recurringIndex, response, "ews", value); } else { value = response.Q("ews:" + name); }            	
-							context.Ul(AL.fb(column),value);
+							context.Ul(AL.ColumnOutputName(column),value);
 						}
           }
         }
@@ -473,7 +473,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 						int recurringIndex=ExchangeProcedureBase.m(v,column);
 						if (recurringIndex > -1) { value = ResolveRecurringValue(recurringIndex, response, prefix, value); }
 						context.Ul(
-							AL.fb(column),
+							AL.ColumnOutputName(column),
 							value);
 					}
 				}
@@ -579,7 +579,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     request.yh("select", "itemid");
 		OperationItem[] results=context.Ug(new FindItemOperation(),request);
     
-    totalItemsInView=AL.Mr(results[0].nX("totalitemsinview"));
+    totalItemsInView=AL.ToInt(results[0].nX("totalitemsinview"));
     includesLastItemInRange=AL.ParseBool(results[0].nX("includeslastiteminrange"),true);
     
     TextBuilder ids=new TextBuilder();

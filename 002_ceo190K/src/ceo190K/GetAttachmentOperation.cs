@@ -128,7 +128,7 @@ namespace ceo190K  {
 							fileName = candidate;
 						}
 						// The content is decoded before it is written.
-						AL.k(input, AL.FromBase64(parser.Y().Get(index).nX("ews:content")), folder + fileName);
+						AL.WriteFile(input, AL.FromBase64(parser.Y().Get(index).nX("ews:content")), folder + fileName);
 					}
 				}
 			}

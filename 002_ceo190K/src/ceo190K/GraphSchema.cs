@@ -219,7 +219,7 @@ namespace ceo190K {
       if (djw != null && AL.IsNullOrEmpty(QueryHelpers.Tv(djv.GetSelect().GetCriteria(),
           djw.GetColumnName())) == false) {
         referencedColumns.Add(djw.GetColumnName());
-        if (AL.j(i.GetExtraInfo("other:ExpansionUrl"), djw.GetColumnName(), true)) {
+        if (AL.Contains(i.GetExtraInfo("other:ExpansionUrl"), djw.GetColumnName(), true)) {
           result = i.GetExtraInfo("other:ExpansionUrl")
             .Replace("{" + djw.GetColumnName() + "}",
               QueryHelpers.Tv(djv.GetSelect().GetCriteria(), djw.GetColumnName()));

@@ -85,7 +85,7 @@ namespace ceo190K
                         if (!fe)
                         {
                             String file = arrA[1].Substring(1);
-                            Byte[] FileBytes = AL.ReadAllBytes((IByteSource)AL.A(dcy, file));
+                            Byte[] FileBytes = AL.ReadAllBytes((IByteSource)AL.FileSource(dcy, file));
                             attJSON = attJSON + AL.ToBase64(FileBytes);
                         }
                         else

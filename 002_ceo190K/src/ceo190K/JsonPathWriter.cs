@@ -278,7 +278,7 @@ namespace ceo190K
 			int index;
 				try {
 					// Anything in brackets other than a number, such as "[@id]", is rejected.
-					index = AL.Mr(digits);
+					index = AL.ToInt(digits);
 				} catch(Exception) {
 					throw new OperationException("JsonWriter Error", "Illegal XPath, predicate only supports indicies. XPath="+part);
 				}

@@ -455,19 +455,19 @@ namespace ceo190K {
                     string scale = B.B("Scale");
                     string srid = B.B("SRID");
                     if (!AL.IsNullOrEmpty(maxLength)) {
-                        parameter.y = AL.Mr(maxLength);
+                        parameter.y = AL.ToInt(maxLength);
                     }
                     if (!AL.IsNullOrEmpty(nullable)) {
                         parameter.dft = AL.ParseBool(nullable, parameter.dft);
                     }
                     if (!AL.IsNullOrEmpty(precision) && AL.IsDigits(precision)) {
-                        parameter.T = AL.Mr(precision);
+                        parameter.T = AL.ToInt(precision);
                     }
                     if (!AL.IsNullOrEmpty(scale) && AL.IsDigits(scale)) {
-                        parameter.B = AL.Mr(scale);
+                        parameter.B = AL.ToInt(scale);
                     }
                     if (!AL.IsNullOrEmpty(srid)) {
-                        parameter.dfu = AL.Mr(srid);
+                        parameter.dfu = AL.ToInt(srid);
                     }
                     parameter.r = B.B("Mode");
                     parameter.e = B.B("Name");

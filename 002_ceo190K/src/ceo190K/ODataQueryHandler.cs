@@ -159,7 +159,7 @@ namespace ceo190K {
                 // start with rabbithole= or cdataoffset= keep their pipes, because there the pipe
                 // separates parts of the token itself.
                 if (!nextRows.StartsWith("rabbithole=") && !nextRows.StartsWith("cdataoffset=") && nextRows.IndexOf("|") > -1) {
-                    pageIndex = AL.Mr(StringHelpers.Substring(nextRows, 0, nextRows.IndexOf("|")));
+                    pageIndex = AL.ToInt(StringHelpers.Substring(nextRows, 0, nextRows.IndexOf("|")));
                     nextRows = StringHelpers.Substring(nextRows, nextRows.IndexOf("|") + 1);
                 }
                 if (nextRows.IndexOf("cdataoffset=") > -1)

@@ -826,7 +826,7 @@ namespace ceo190K {
                         }
                         for(int index = 0; index < dfv.ni("keynotfoundmessage"); index++) {
                             string message = dfv.Un("keynotfoundmessage",index);
-                            if(!AL.IsNullOrEmpty(message) && AL.j(AL.ErrorMessage(ex),message,true)) {
+                            if(!AL.IsNullOrEmpty(message) && AL.Contains(AL.ErrorMessage(ex),message,true)) {
                                 throw new EntityNotFoundException(AL.ErrorMessage(ex));
                             }
                         }

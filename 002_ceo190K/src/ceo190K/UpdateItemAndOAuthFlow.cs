@@ -785,7 +785,7 @@ namespace ceo190K {
             if (!AL.IsNullOrEmpty(connection.GetConnectionProperty(s)))
             {
                 // A set ADFS server switches every endpoint to the ADFS URLs in SetEndpointUrls.
-                I = AL.tg(connection.GetConnectionProperty(s), true);
+                I = AL.TrimSetting(connection.GetConnectionProperty(s), true);
             }
 
             // The URLs are rebuilt because the tenant or ADFS server may have changed since

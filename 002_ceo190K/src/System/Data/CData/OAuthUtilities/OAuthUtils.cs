@@ -521,11 +521,11 @@ namespace System.Data.CData.OAuthUtilities {
 			AddParamIfMissing("oauth_signature_method", GetSignatureMethod());
 			AddParamIfMissing("oauth_consumer_key", ConsumerKey);
 			AddOrUpdateParam("oauth_timestamp", ""+GenerateTimeStamp());
-			AddOrUpdateParam("oauth_nonce", AL.K());
+			AddOrUpdateParam("oauth_nonce", AL.NewNonce());
 
 			// '+' is protected as %2B before decoding so a literal plus in the secret survives
 			// into the key.
-			string EncodedTokenSecret = AL.tO(AL.fQ(TokenSecret.Replace("+", "%2B")), true);
+			string EncodedTokenSecret = AL.PercentEncode(AL.PercentDecode(TokenSecret.Replace("+", "%2B")), true);
 
 			//Do different things depending upon our signature method
 			if(SignatureMethod == PLAINTEXT) {
@@ -534,10 +534,10 @@ namespace System.Data.CData.OAuthUtilities {
 				AddParamIfMissing("oauth_signature", ConsumerSecret + "&" + EncodedTokenSecret);
 			}
 			else {
-				byte[] HttpString = AL.Qv(BuildSignatureBaseString(HttpMethod, URL));
+				byte[] HttpString = AL.Utf8Bytes(BuildSignatureBaseString(HttpMethod, URL));
 				if(SignatureMethod == HMAC_SHA1){
 	
-					byte[] SignatureString = AL.Qv(ConsumerSecret + "&" + EncodedTokenSecret);
+					byte[] SignatureString = AL.Utf8Bytes(ConsumerSecret + "&" + EncodedTokenSecret);
 	
 					try{
 						AddParamIfMissing("oauth_signature", AL.ToBase64(HmacSha1.ComputeMac(HashAlgorithm.Create("SHA1"), HmacSha1.PrepareKey(HashAlgorithm.Create("SHA1"), SignatureString), HttpString)));
@@ -547,7 +547,7 @@ namespace System.Data.CData.OAuthUtilities {
 					}
 				}
 				else if(SignatureMethod == HMAC_SHA256) {
-					byte[] SignatureString = AL.Qv(ConsumerSecret + "&" + EncodedTokenSecret);
+					byte[] SignatureString = AL.Utf8Bytes(ConsumerSecret + "&" + EncodedTokenSecret);
 					try {
 						AddParamIfMissing("oauth_signature", AL.ToBase64(HmacSha1.ComputeMac(HashAlgorithm.Create("SHA-256"), HmacSha1.PrepareKey(HashAlgorithm.Create("SHA-256"), SignatureString), HttpString)));
 					}
@@ -692,7 +692,7 @@ namespace System.Data.CData.OAuthUtilities {
 
 			//Plain old form encoded
 			}else{
-				strResp = AL.fQ(strResp);
+				strResp = AL.PercentDecode(strResp);
 				ObjectList HT = new ObjectList();
 				ParseKeyValue(strResp, "&", HT);
 
@@ -786,7 +786,7 @@ namespace System.Data.CData.OAuthUtilities {
 
 			if(UsingBasicAuth) {
 				// The Authorization header is cleared after the request.
-				HttpConfigObj.xS("Basic " + AL.fP(ConsumerKey + ":" + ConsumerSecret)); 
+				HttpConfigObj.xS("Basic " + AL.Utf8Base64(ConsumerKey + ":" + ConsumerSecret)); 
 			}
 			HttpPostData.S((IResponseEvents)new NullOAuthEventHandler());
 			if(!AL.IsNullOrEmpty(DataForm))
@@ -1097,7 +1097,7 @@ namespace System.Data.CData.OAuthUtilities {
 			sb.Append(data);
 
 			if(UsingBasicAuth) {
-				HttpConfigObj.xS("Basic " + AL.fP(this.ConsumerKey + ":" + this.ConsumerSecret));
+				HttpConfigObj.xS("Basic " + AL.Utf8Base64(this.ConsumerKey + ":" + this.ConsumerSecret));
 			} else{
 				if(!AL.IsNullOrEmpty(this.ConsumerKey)) {
 					// client_id and client_secret are encoded like username, password and
