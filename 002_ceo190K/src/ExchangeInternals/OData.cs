@@ -41,19 +41,19 @@ namespace ceo190K {
 
 		/// <summary>The EDM type of a data type.</summary>
 		public static string j(int dataType) {
-			return EdmTypes.S(dataType);
+			return EdmTypes.FromDataType(dataType);
 		}
 	}
 
 	/// <summary>The EDM types of the engine's data types.</summary>
 	internal static class EdmTypes {
 		/// <summary>The EDM type of a SQL type name.</summary>
-		public static string p(string typeName) {
-			return S(DataTypeNames.DataType(typeName));
+		public static string FromTypeName(string typeName) {
+			return FromDataType(DataTypeNames.DataType(typeName));
 		}
 
 		/// <summary>The EDM type of a data type.</summary>
-		public static string S(int dataType) {
+		public static string FromDataType(int dataType) {
 			switch (dataType) {
 				case ColumnInfo.DATA_TYPE_DOUBLE: return "Edm.Double";
 				case ColumnInfo.DATA_TYPE_DECIMAL: return "Edm.Decimal";
@@ -69,7 +69,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>The data type of an EDM type (enums and other named types are strings).</summary>
-		public static int V(string edmType) {
+		public static int ToDataType(string edmType) {
 			switch (edmType ?? "") {
 				case "Edm.Double": case "Edm.Single": return ColumnInfo.DATA_TYPE_DOUBLE;
 				case "Edm.Decimal": return ColumnInfo.DATA_TYPE_DECIMAL;
@@ -85,7 +85,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>The type two numeric sides share: the widest of them, else the first.</summary>
-		public static string K(string first, string second) {
+		public static string CommonType(string first, string second) {
 			string[] widest = { "Edm.Double", "Edm.Decimal", "Edm.Int64", "Edm.Int32", "Edm.Int16", "Edm.SByte", "Edm.Byte" };
 			foreach (string type in widest) {
 				if (AL.EqualsIgnoreCase(first, type) || AL.EqualsIgnoreCase(second, type)) {

@@ -426,7 +426,7 @@ namespace ceo190K {
                 column.h = typePath + property.e;
             }
 
-            column.dgd = EdmTypes.V(property.e);
+            column.dgd = EdmTypes.ToDataType(property.e);
             column.b = false;
             column.dge = null;
             column.E = this.GetColumnSize(column.h, columnSize, defaultColumnSize, property.w);

@@ -1825,7 +1825,7 @@ namespace ceo190K
                     .GetParameterValueAsString();
                 if (parameterType.Equals("datatype"))
                 {
-                    value = EdmTypes.p(value);
+                    value = EdmTypes.FromTypeName(value);
                     builder.Append(value);
                 }
                 else
@@ -2122,7 +2122,7 @@ namespace ceo190K
             }
             else if (name.Equals("cast") && formula.GetParameters().Size() == 2 && ((formula.GetParameters().Get(1) is SqlValueExpression)))
             {
-                type = EdmTypes.p(((SqlValueExpression)formula.GetParameters().Get(1)).GetParameterValueAsString());
+                type = EdmTypes.FromTypeName(((SqlValueExpression)formula.GetParameters().Get(1)).GetParameterValueAsString());
                 type = type.ToLower();
             }
 
@@ -2151,7 +2151,7 @@ namespace ceo190K
                     }
                     else if ((parameter is SqlValueExpression))
                     {
-                        type = EdmTypes.S(((SqlValueExpression)parameter)
+                        type = EdmTypes.FromDataType(((SqlValueExpression)parameter)
                             .GetParameterDataType());
                     }
                 }
@@ -2306,11 +2306,11 @@ namespace ceo190K
         {
             if (!left.IsFixed && right.IsFixed)
             {
-                left.DataType = EdmTypes.K(left.DataType, right.DataType);
+                left.DataType = EdmTypes.CommonType(left.DataType, right.DataType);
             }
             else if (left.IsFixed && !right.IsFixed)
             {
-                right.DataType = EdmTypes.K(left.DataType, right.DataType);
+                right.DataType = EdmTypes.CommonType(left.DataType, right.DataType);
             }
         }
 
@@ -2409,7 +2409,7 @@ namespace ceo190K
                         }
                         else
                         {
-                            type = EdmTypes.K(left.DataType, right.DataType);
+                            type = EdmTypes.CommonType(left.DataType, right.DataType);
                         }
                     }
                 }
@@ -2515,7 +2515,7 @@ namespace ceo190K
             else if (expression is SqlValueExpression)
             {
                 operand = new ODataQueryTranslator.OperandType();
-                operand.DataType = EdmTypes.S(((SqlValueExpression)expression)
+                operand.DataType = EdmTypes.FromDataType(((SqlValueExpression)expression)
                     .GetParameterDataType());
                 operand.IsFixed = false;
             }
@@ -2705,7 +2705,7 @@ namespace ceo190K
 
                         if (AL.IsNullOrEmpty(dataType))
                         {
-                            dataType = EdmTypes.S(column.GetDataType());
+                            dataType = EdmTypes.FromDataType(column.GetDataType());
                         }
 
                         if (this.KeyValues.Size() > 1)
