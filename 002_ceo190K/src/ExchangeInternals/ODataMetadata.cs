@@ -50,7 +50,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>The value the criteria gives a column (column = value), or null.</summary>
-		public static string Tv(SqlConditionNode criteria, string column) {
+		public static string ColumnValue(SqlConditionNode criteria, string column) {
 			if (criteria == null) return null;
 			foreach (SqlExpression value in u(criteria, column)) {
 				if (value != null && value.IsEvaluatable()) {
@@ -61,7 +61,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>The values the criteria gives a column (= or IN).</summary>
-		public static void D(SqlConditionNode criteria, SimpleList<string> values, string column) {
+		public static void ColumnValues(SqlConditionNode criteria, SimpleList<string> values, string column) {
 			foreach (SqlExpression value in u(criteria, column)) {
 				if (value != null && value.IsEvaluatable()) {
 					values.Add(value.Evaluate().GetValueAsString(null));
@@ -70,7 +70,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>Gives a row's aggregate values the aliases the select list gives them (COUNT(*) AS n).</summary>
-		public static void TG(OperationItem row, SqlCollection<SqlColumn> columns) {
+		public static void ApplyAggregateAliases(OperationItem row, SqlCollection<SqlColumn> columns) {
 			OrderedNameMap places = row.nc();
 			if (places == null || columns == null) return;
 			foreach (SqlColumn column in columns) {

@@ -245,7 +245,7 @@ namespace ceo190K {
 				ODataColumn key = new ODataColumn(column);
 				key.IsKey = true;
 				keys.Put(key.Name, key);
-				if (AL.IsNullOrEmpty(QueryHelpers.Tv(statement.GetCriteria(), key.Name))) {
+				if (AL.IsNullOrEmpty(QueryHelpers.ColumnValue(statement.GetCriteria(), key.Name))) {
 					if (!supportsExpand) {
 						throw ODataResources.CreateError("ODataQuery", "A value for {0} must be specified in the query.", key.Name);
 					}

@@ -92,7 +92,7 @@ namespace ceo190K {
 		/// column may stand on either side; an IN list gives its values joined by "||". False when
 		/// the criteria does not compare a column with values.
 		/// </summary>
-		public static bool l(SqlCriteria criteria, TextSlot column, TextSlot value, TableColumns cache, ComparisonType comparison, string dateFormat) {
+		public static bool ReadComparison(SqlCriteria criteria, TextSlot column, TextSlot value, TableColumns cache, ComparisonType comparison, string dateFormat) {
 			SqlExpression left = criteria.GetLeft();
 			SqlExpression right = criteria.GetRight();
 			if (!(left is SqlColumn) && right is SqlColumn) {
@@ -156,7 +156,7 @@ namespace ceo190K {
 		/// The value side of the first comparison of the column in the criteria (joined by AND or
 		/// OR); with likeOnly only a LIKE comparison counts.
 		/// </summary>
-		public static SqlExpression m(SqlConditionNode criteria, string name, bool likeOnly) {
+		public static SqlExpression FirstComparisonValue(SqlConditionNode criteria, string name, bool likeOnly) {
 			foreach (SqlCriteria c in Comparisons(criteria)) {
 				if (IsColumn(c.GetLeft(), name) && (!likeOnly || c.GetOperator() == ComparisonType.LIKE)) {
 					return c.GetRight();
@@ -182,7 +182,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>The parameter of a name (with or without its @), or null.</summary>
-		public static QueryParameter G(QueryParameterCollection parameters, string name) {
+		public static QueryParameter FindParameter(QueryParameterCollection parameters, string name) {
 			if (parameters == null || name == null) {
 				return null;
 			}
@@ -212,7 +212,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>The metadata of a column by name; an unknown name is an error.</summary>
-		public static ColumnInfo A(string name, TableColumns cache) {
+		public static ColumnInfo ColumnByName(string name, TableColumns cache) {
 			ColumnInfo column = cache.r(name);
 			if (column == null) {
 				throw new OperationException("ExchangeError", "Unknown column [" + name + "].");

@@ -29,7 +29,7 @@ namespace ceo190K {
 		internal enum OperandKind { MARK_FIELD, KEYWORD_TABLE, FORMULA, STRING_CONSTANT, NUMERIC_CONSTANT, DATE_CONSTANT, DATETIME_CONSTANT, TIME_CONSTANT }
 
 		/// <summary>Fills an operand from a literal or a bound parameter: its kind by the value's type and its text (null for NULL).</summary>
-		public static ComparisonOperand Z(SqlValueExpression expression, ComparisonOperand operand) {
+		public static ComparisonOperand OperandFromValue(SqlValueExpression expression, ComparisonOperand operand) {
 			SqlValue value = expression.GetValue();
 			operand.D = Kind(value);
 			operand.C = value.IsNull() ? null : value.GetValueAsString();
@@ -37,7 +37,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>Fills an operand from an IN list: the values' texts, the kind of the first.</summary>
-		public static ComparisonOperand Tm(SqlExpressionList list, ComparisonOperand operand) {
+		public static ComparisonOperand OperandFromList(SqlExpressionList list, ComparisonOperand operand) {
 			operand.l = new SimpleList<string>();
 			operand.D = OperandKind.STRING_CONSTANT;
 			operand.C = "";

@@ -368,7 +368,7 @@ namespace ceo190K
 					{
 						TextSlot xu = new TextSlot();
 						TextSlot xu2 = new TextSlot();
-						if (!QueryHelpers.l(sqlCriteria, xu, xu2, this.cache, @operator, ""))
+						if (!QueryHelpers.ReadComparison(sqlCriteria, xu, xu2, this.cache, @operator, ""))
 						{
 							result = false;
 						}
@@ -514,7 +514,7 @@ namespace ceo190K
 				{
 					TextSlot xu = new TextSlot();
 					TextSlot xu2 = new TextSlot();
-					if (!QueryHelpers.l(sqlCriteria, xu, xu2, this.cache, @operator, ""))
+					if (!QueryHelpers.ReadComparison(sqlCriteria, xu, xu2, this.cache, @operator, ""))
 					{
 						result = false;
 					}
@@ -749,7 +749,7 @@ namespace ceo190K
 				{
 					TextSlot xu = new TextSlot();
 					TextSlot xu2 = new TextSlot();
-					if (!QueryHelpers.l(sqlCriteria, xu, xu2, this.cache, @operator, ""))
+					if (!QueryHelpers.ReadComparison(sqlCriteria, xu, xu2, this.cache, @operator, ""))
 					{
 						result = false;
 					}
@@ -817,7 +817,7 @@ namespace ceo190K
 		private string GetColumnDataType(SqlColumn column)
 		{
 			string result = "";
-			ColumnInfo columnInfo = QueryHelpers.A(column.GetColumnName(), this.cache);
+			ColumnInfo columnInfo = QueryHelpers.ColumnByName(column.GetColumnName(), this.cache);
 			result = columnInfo.GetExtraInfo("other:DataSourceDataType");
 			if (AL.IsNullOrEmpty(result))
 			{

@@ -216,19 +216,19 @@ namespace ceo190K {
       string result = "";
 
       string entityId = V(dju);
-      if (djw != null && AL.IsNullOrEmpty(QueryHelpers.Tv(djv.GetSelect().GetCriteria(),
+      if (djw != null && AL.IsNullOrEmpty(QueryHelpers.ColumnValue(djv.GetSelect().GetCriteria(),
           djw.GetColumnName())) == false) {
         referencedColumns.Add(djw.GetColumnName());
         if (AL.Contains(i.GetExtraInfo("other:ExpansionUrl"), djw.GetColumnName(), true)) {
           result = i.GetExtraInfo("other:ExpansionUrl")
             .Replace("{" + djw.GetColumnName() + "}",
-              QueryHelpers.Tv(djv.GetSelect().GetCriteria(), djw.GetColumnName()));
+              QueryHelpers.ColumnValue(djv.GetSelect().GetCriteria(), djw.GetColumnName()));
 
           hrefType = "entityhref";
           useHref = true;
         }
       } else if (djw != null &&
-        AL.IsNullOrEmpty(QueryHelpers.Tv(djv.GetSelect().GetCriteria(),djw.GetColumnName())) == true &&
+        AL.IsNullOrEmpty(QueryHelpers.ColumnValue(djv.GetSelect().GetCriteria(),djw.GetColumnName())) == true &&
         AL.ParseBool(i.GetExtraInfo("other:requiredReferenceId"), false)) {
         throw GraphResources.K("500", "Column {0} is required", djw.GetColumnName());
       } else {
@@ -277,8 +277,8 @@ namespace ceo190K {
     }
     private string BuildUpdatePath() {
       if (AL.IsNullOrEmpty(recordId)) {
-        if (AL.IsNullOrEmpty(QueryHelpers.Tv(djv.GetStatement().GetCriteria(), "Id")) == false) {
-          recordId = QueryHelpers.Tv(djv.GetStatement().GetCriteria(), "Id");
+        if (AL.IsNullOrEmpty(QueryHelpers.ColumnValue(djv.GetStatement().GetCriteria(), "Id")) == false) {
+          recordId = QueryHelpers.ColumnValue(djv.GetStatement().GetCriteria(), "Id");
         } else {
           throw GraphResources.K("500", "Column {0} is required", "Id");
         }
@@ -305,8 +305,8 @@ namespace ceo190K {
       }
 
       if (djv.GetStatementType() == EvdeFen.Sql.StatementType.SELECT) {
-        userId = QueryHelpers.Tv(djv.GetSelect().GetCriteria(), "UserId");
-        groupId = QueryHelpers.Tv(djv.GetSelect().GetCriteria(), "GroupId");
+        userId = QueryHelpers.ColumnValue(djv.GetSelect().GetCriteria(), "UserId");
+        groupId = QueryHelpers.ColumnValue(djv.GetSelect().GetCriteria(), "GroupId");
       } else {
         userId = input.nU("userId");
         groupId = input.nU("groupId");
@@ -567,7 +567,7 @@ namespace ceo190K {
         if (dke.ContainsKey(property.ToLower())
             || AL.IsNullOrEmpty(connection.GetConnectionProperty(property)) == false) {
           string value = AL.IsNullOrEmpty(connection.GetConnectionProperty(property))
-            ? QueryHelpers.Tv(statement.GetCriteria(), property) : connection.GetConnectionProperty(property);
+            ? QueryHelpers.ColumnValue(statement.GetCriteria(), property) : connection.GetConnectionProperty(property);
 
           reference.S = "WHERE " + property + "='" + AL.DefaultIfEmpty(value, "").Replace("'", "''") + "'";
 
@@ -702,7 +702,7 @@ namespace ceo190K {
             if (K > 0) {
               QueryHelpers.H(criteria, columnValues, theCol, K);
             } else {
-              QueryHelpers.D(criteria, columnValues, theCol);
+              QueryHelpers.ColumnValues(criteria, columnValues, theCol);
             }
 
             if (columnValues.Size() > 0) {

@@ -2590,7 +2590,7 @@ namespace ceo190K {
 					condition = StatementParameters.Q(expressions[i]);
 					if (condition)
 					{
-						EvdeFen.Sql.QueryParameter parameter = QueryHelpers.G(parameters, ((EvdeFen.Sql.SqlValueExpression)expressions[i]).GetParameterName());
+						EvdeFen.Sql.QueryParameter parameter = QueryHelpers.FindParameter(parameters, ((EvdeFen.Sql.SqlValueExpression)expressions[i]).GetParameterName());
 						condition = parameter == null;
 						if (condition)
 						{
@@ -2667,7 +2667,7 @@ namespace ceo190K {
 		private string EvaluateCriteria(EvdeFen.Sql.SqlQueryStatement statement, string name, EvdeFen.Sql.QueryParameterCollection parameters, bool matchPattern)
 		{
 			bool condition;
-			EvdeFen.Sql.SqlExpression expression = QueryHelpers.m(statement.GetCriteria(), name, matchPattern);
+			EvdeFen.Sql.SqlExpression expression = QueryHelpers.FirstComparisonValue(statement.GetCriteria(), name, matchPattern);
 			condition = expression == null;
 			string result;
 			if (condition)
@@ -2681,7 +2681,7 @@ namespace ceo190K {
 				{
 					// A parameter reference with no matching parameter fails with a 400 error
 					// instead of being treated as absent.
-					EvdeFen.Sql.QueryParameter parameter = QueryHelpers.G(parameters, ((EvdeFen.Sql.SqlValueExpression)expression).GetParameterName());
+					EvdeFen.Sql.QueryParameter parameter = QueryHelpers.FindParameter(parameters, ((EvdeFen.Sql.SqlValueExpression)expression).GetParameterName());
 					condition = parameter == null;
 					if (condition)
 					{

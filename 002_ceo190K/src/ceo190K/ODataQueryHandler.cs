@@ -478,7 +478,7 @@ namespace ceo190K {
                     if (query.nU(column.GetColumnName()) != null)
                         values.Put(column.GetColumnName(), query.nU(column.GetColumnName()));
                     else if (criteria != null) {
-                        String value = QueryHelpers.Tv(criteria, column.GetColumnName());
+                        String value = QueryHelpers.ColumnValue(criteria, column.GetColumnName());
                         if (!AL.IsNullOrEmpty(value))
                             values.Put(column.GetColumnName(), value);
                     }
@@ -514,7 +514,7 @@ namespace ceo190K {
                 OrderedNameMap values = (OrderedNameMap)result.nc();
                 if (values.ContainsKey("odata:count") && !values.ContainsKey("count"))
                     values.Put("count", values.Get("odata:count"));
-                QueryHelpers.TG(result, parser.GetStatement().GetColumns());
+                QueryHelpers.ApplyAggregateAliases(result, parser.GetStatement().GetColumns());
             }
             pageIndex++;
             currentPage = nextPage;

@@ -690,7 +690,7 @@ namespace ceo190K
             {
                 SqlGeneralColumn column = (SqlGeneralColumn)spec.GetExpr();
                 string columnName = column.GetColumnName();
-                ColumnInfo info = QueryHelpers.A(columnName, columns);
+                ColumnInfo info = QueryHelpers.ColumnByName(columnName, columns);
                 if (!AL.ParseBool(info.GetExtraInfo("other:iscollection"), false) && !AL.ParseBool(info.GetExtraInfo("other:isnavigation"), false) && AL.ParseBool(info.GetExtraInfo("other:supportsorderby"), true))
                 {
                     string path = GetColumnPath(column, columns, navigationPath);
@@ -963,7 +963,7 @@ namespace ceo190K
                     }
                     else if (criteria.GetLeft() is SqlValueExpression)
                     {
-                        leftOperand = (TypedOperand)QueryHelpers.Z((SqlValueExpression)criteria.GetLeft(), (ComparisonOperand)new TypedOperand());
+                        leftOperand = (TypedOperand)QueryHelpers.OperandFromValue((SqlValueExpression)criteria.GetLeft(), (ComparisonOperand)new TypedOperand());
                     }
                     else if (criteria.GetLeft() is SqlFormulaColumn)
                     {
@@ -983,7 +983,7 @@ namespace ceo190K
                     }
                     else if (criteria.GetRight() is SqlValueExpression)
                     {
-                        rightOperand = (TypedOperand)QueryHelpers.Z((SqlValueExpression)criteria.GetRight(), (ComparisonOperand)new TypedOperand());
+                        rightOperand = (TypedOperand)QueryHelpers.OperandFromValue((SqlValueExpression)criteria.GetRight(), (ComparisonOperand)new TypedOperand());
                     }
                     else if (criteria.GetRight() is SqlFormulaColumn)
                     {
@@ -998,7 +998,7 @@ namespace ceo190K
                     }
                     else if (criteria.GetRight() is SqlExpressionList)
                     {
-                        rightOperand = (TypedOperand)QueryHelpers.Tm((SqlExpressionList)criteria.GetRight(), (ComparisonOperand)new TypedOperand());
+                        rightOperand = (TypedOperand)QueryHelpers.OperandFromList((SqlExpressionList)criteria.GetRight(), (ComparisonOperand)new TypedOperand());
                     }
                     else if (criteria.GetRight() is SqlSubQueryExpression)
                     {
@@ -1566,7 +1566,7 @@ namespace ceo190K
         {
             TypedOperand operand = new TypedOperand();
             operand.D = QueryHelpers.OperandKind.MARK_FIELD;
-            ColumnInfo info = QueryHelpers.A(column.GetColumnName(), this.C);
+            ColumnInfo info = QueryHelpers.ColumnByName(column.GetColumnName(), this.C);
             operand.T = info;
             operand.IsCollection = AL.ParseBool(info.GetExtraInfo("other:iscollection"), operand.IsCollection);
             operand.DataType = info.GetExtraInfo("other:internaldatatype");
@@ -2215,7 +2215,7 @@ namespace ceo190K
         private string GetColumnDataType(string columnName)
         {
             string dataType = "";
-            ColumnInfo column = QueryHelpers.A(columnName, this.C);
+            ColumnInfo column = QueryHelpers.ColumnByName(columnName, this.C);
             if (column != null)
             {
                 dataType = this.GetInternalDataType(column);
@@ -2238,7 +2238,7 @@ namespace ceo190K
         protected internal static string mm(string columnName, TableColumns columns)
         {
             string internalName = columnName;
-            ColumnInfo column = QueryHelpers.A(columnName, columns);
+            ColumnInfo column = QueryHelpers.ColumnByName(columnName, columns);
             if (column != null)
             {
                 internalName = ODataRequestBuilder.m(column);
@@ -2260,7 +2260,7 @@ namespace ceo190K
             }
             else
             {
-                ColumnInfo info = QueryHelpers.A(column.GetColumnName(), columns);
+                ColumnInfo info = QueryHelpers.ColumnByName(column.GetColumnName(), columns);
                 if ((ODataRequestBuilder.x(info)))
                 {
                     path = mm(column.GetColumnName(), columns);
