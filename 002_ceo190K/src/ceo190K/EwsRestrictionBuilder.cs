@@ -839,7 +839,7 @@ namespace ceo190K
 			return value;
 		}
 
-		/// <summary>The operator of a comparison as read with its column first (QueryHelpers.l puts the column on the left): 20 &lt; x is x &gt; 20.</summary>
+		/// <summary>The operator of a comparison as read with its column first (QueryHelpers.ReadComparison puts the column on the left): 20 &lt; x is x &gt; 20.</summary>
 		private static ComparisonType Mirrored(SqlCriteria criteria)
 		{
 			ComparisonType comparison = criteria.GetOperator();
