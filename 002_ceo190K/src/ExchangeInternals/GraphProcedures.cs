@@ -70,7 +70,7 @@ namespace ceo190K {
 		/// <summary>The set columns as propertyname#, propertyvalue#, propertytype# (a complex part as type|type).</summary>
 		private void Properties(SqlParser query) {
 			if (query.GetStatement().GetColumns() == null || query.GetStatementType() == StatementType.DELETE) return;
-			ColumnInfo[] columns = QueryHelpers.j(ddd, table);
+			ColumnInfo[] columns = QueryHelpers.GetColumns(ddd, table);
 			foreach (SqlColumn column in query.GetStatement().GetColumns()) {
 				foreach (ColumnInfo info in columns) {
 					if (!StringHelpers.EqualsIgnoreCase(info.GetColumnName(), column.GetColumnName()) || info.GetIsReadonly()) continue;
@@ -154,7 +154,7 @@ namespace ceo190K {
 		public new void R(OperationContext context) {
 			L(context);
 			string table = context.nU("tablename");
-			TableInfo info = QueryHelpers.Y(context, table, true);
+			TableInfo info = QueryHelpers.FindTable(context, table, true);
 			entityTypeName = AL.DefaultIfEmpty(info.GetExtraInfo("entity"), table);
 			odataTableName = table;
 			navigationPropertiesAsViews = false;

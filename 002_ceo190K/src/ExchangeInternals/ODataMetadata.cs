@@ -10,7 +10,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>A table (or view) by name; unknown: null, or with strict an error.</summary>
-		public static TableInfo p(IDataConnection connection, string catalog, string schema, string table, bool strict, bool includeHidden) {
+		public static TableInfo FindTable(IDataConnection connection, string catalog, string schema, string table, bool strict, bool includeHidden) {
 			foreach (TableInfo info in connection.GetTables(catalog, schema, null)) {
 				if (StringHelpers.EqualsIgnoreCase(info.GetTableName(), table)) return info;
 			}
@@ -23,30 +23,30 @@ namespace ceo190K {
 			return null;
 		}
 
-		public static TableInfo Y(OperationContext context, string table, bool strict) {
+		public static TableInfo FindTable(OperationContext context, string table, bool strict) {
 			ExchangeDataConnection connection = Connection(context);
-			return p(connection, connection.GetCatalogName(), connection.GetSchemaName(), table, strict, false);
+			return FindTable(connection, connection.GetCatalogName(), connection.GetSchemaName(), table, strict, false);
 		}
 
 		/// <summary>The columns of a table.</summary>
-		public static ColumnInfo[] j(IDataConnection connection, string table) {
+		public static ColumnInfo[] GetColumns(IDataConnection connection, string table) {
 			return connection.GetColumns(null, null, table);
 		}
 
-		public static TableColumns p(IDataConnection connection, string table) {
-			return new TableColumns(j(connection, table));
+		public static TableColumns GetTableColumns(IDataConnection connection, string table) {
+			return new TableColumns(GetColumns(connection, table));
 		}
 
-		public static TableColumns u(IDataConnection connection, string catalog, string schema, string table) {
+		public static TableColumns GetTableColumns(IDataConnection connection, string catalog, string schema, string table) {
 			return new TableColumns(connection.GetColumns(catalog, schema, table));
 		}
 
-		public static ColumnInfo[] X(OperationContext context, string catalog, string schema, string table) {
+		public static ColumnInfo[] GetColumns(OperationContext context, string catalog, string schema, string table) {
 			return Connection(context).GetColumns(catalog, schema, table);
 		}
 
-		public static TableColumns J(OperationContext context, string catalog, string schema, string table) {
-			return new TableColumns(X(context, catalog, schema, table));
+		public static TableColumns GetTableColumns(OperationContext context, string catalog, string schema, string table) {
+			return new TableColumns(GetColumns(context, catalog, schema, table));
 		}
 
 		/// <summary>The value the criteria gives a column (column = value), or null.</summary>

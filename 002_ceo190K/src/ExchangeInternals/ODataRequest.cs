@@ -111,7 +111,7 @@ namespace ceo190K {
 					keys.Add(new string[] { name, AL.DefaultIfEmpty(column.h, Q(column.dgd)), literal });
 				}
 			} else if (row != null) {
-				foreach (ColumnInfo column in QueryHelpers.X(dcy, table.GetCatalogName(), table.GetSchemaName(), table.GetTableName())) {
+				foreach (ColumnInfo column in QueryHelpers.GetColumns(dcy, table.GetCatalogName(), table.GetSchemaName(), table.GetTableName())) {
 					if (!AL.ParseBool(column.GetExtraInfo("other:internalkey"), false)) continue;
 					string name = AL.DefaultIfEmpty(column.GetExtraInfo("other:internalcolumnname"), column.GetColumnName());
 					keys.Add(new string[] { name, AL.DefaultIfEmpty(column.GetExtraInfo("other:internaldatatype"), j(column.GetDataType())), row.nX(name) });
@@ -223,7 +223,7 @@ namespace ceo190K {
 		/// <summary>The URL of a table: its href (relative to the service URL), else the service URL and its name.</summary>
 		public static string A(string baseUrl, string tableName, OperationContext context, bool strict) {
 			string url = baseUrl + tableName;
-			TableInfo table = QueryHelpers.Y(context, tableName, strict);
+			TableInfo table = QueryHelpers.FindTable(context, tableName, strict);
 			string href = table == null ? null : table.GetExtraInfo("other:TableHref");
 			if (!AL.IsNullOrEmpty(href)) {
 				url = href.ToLower().StartsWith("http://") || href.ToLower().StartsWith("https://") ? href : baseUrl + href;

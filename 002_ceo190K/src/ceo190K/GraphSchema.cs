@@ -112,9 +112,9 @@ namespace ceo190K {
       djv = (EvdeFen.Sql.SqlParser)input.nn("query");
 
       dju = djv.GetStatement().GetTableName();
-      i = QueryHelpers.p(connection, connection.GetCatalogName(), connection.GetSchemaName(), dju, true, false);
+      i = QueryHelpers.FindTable(connection, connection.GetCatalogName(), connection.GetSchemaName(), dju, true, false);
 
-      C = QueryHelpers.p(connection, dju);
+      C = QueryHelpers.GetTableColumns(connection, dju);
       LoadUserAndGroup(input);
 
       djw = GraphHelpers.E(connection, dju);

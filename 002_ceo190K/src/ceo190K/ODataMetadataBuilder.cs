@@ -34,7 +34,7 @@ namespace ceo190K {
             // Table info is fetched only when a table is named and either views or resource URLs
             // need it.
             if (!AL.IsNullOrEmpty(tableName) && (navigationPropertiesAsViews || allowResourceUrl)) {
-                tableInfo = QueryHelpers.Y(connection, connection.nU("tablename"), true);
+                tableInfo = QueryHelpers.FindTable(connection, connection.nU("tablename"), true);
             }
 
             ODataMetadataOperation reader = new ODataMetadataOperation();

@@ -26,19 +26,19 @@ namespace ceo190K {
                 ddx = ddd.eP("UseClientSidePaging", false);
             bool isNavigation = false;
             parser = (SqlParser)h.nn("query");
-            TableInfo table = QueryHelpers.Y(h, parser.GetSelect().GetTableName(), true);
+            TableInfo table = QueryHelpers.FindTable(h, parser.GetSelect().GetTableName(), true);
             String entitySet = null;
             if (AL.IsNullOrEmpty(ddt))
                 w.yh("entityset", entitySet = table.GetTableName());
             else
                 w.yh("entityset", entitySet = ddt);
-            ColumnInfo[] columns = QueryHelpers.X(h, parser.GetSelect().GetTable().GetCatalog(), parser.GetSelect().GetTable().GetSchema(), parser.GetSelect().GetTableName());
+            ColumnInfo[] columns = QueryHelpers.GetColumns(h, parser.GetSelect().GetTable().GetCatalog(), parser.GetSelect().GetTable().GetSchema(), parser.GetSelect().GetTableName());
             if (AL.EqualsIgnoreCase(table.GetExtraInfo("other:TableKind"), "navigation_set") || AL.EqualsIgnoreCase(table.GetExtraInfo("other:TableKind"), "navigation_single")) {
                 isNavigation = true;
                 dda = false;
             }
             ddq.N(ddd.GetConnectionProperty("CollectionFilterMode"));
-            ddq.Y(QueryHelpers.J(h, parser.GetSelect().GetTable().GetCatalog(), parser.GetSelect().GetTable().GetSchema(), parser.GetSelect().GetTableName()));
+            ddq.Y(QueryHelpers.GetTableColumns(h, parser.GetSelect().GetTable().GetCatalog(), parser.GetSelect().GetTable().GetSchema(), parser.GetSelect().GetTableName()));
             ddq.j(W() + "");
             ddq.m(ODataDefaults.K(ddd, X));
             ddq.B(ODataDefaults.G(ddd, X));
@@ -440,7 +440,7 @@ namespace ceo190K {
             if (!resolved) {
                 bool useIdUrl = dda;
                 dda = false;
-                String url = base.l(filters, QueryHelpers.Y(query, parentName, false), W(), false, query.qa(), "");
+                String url = base.l(filters, QueryHelpers.FindTable(query, parentName, false), W(), false, query.qa(), "");
                 if (!AL.IsNullOrEmpty(url)) {
                     CollectParentKeys(columns, this.j, query.qa());
                     dda = useIdUrl;
@@ -487,7 +487,7 @@ namespace ceo190K {
         }
         protected internal virtual void m(TableInfo h) {
             if (!AL.IsNullOrEmpty(ddg)) {
-                TableColumns columns = QueryHelpers.J(dcy, h.GetCatalogName(), h.GetSchemaName(), h.GetTableName());
+                TableColumns columns = QueryHelpers.GetTableColumns(dcy, h.GetCatalogName(), h.GetSchemaName(), h.GetTableName());
                 for (int index = 0; index < columns.B(); index++) {
                     ColumnInfo column = columns.N(index);
                     if (column.GetDataType() == 6 && "Edm.DateTime".Equals(column.GetExtraInfo("other:internaldatatype")))

@@ -8,7 +8,7 @@ namespace ceo190K {
 		}
 		public void A(OperationContext context) {
 			string fromTable = dcy.nU("fromtable");
-			ColumnInfo[] columns = QueryHelpers.j((IDataConnection)ddd, fromTable);
+			ColumnInfo[] columns = QueryHelpers.GetColumns((IDataConnection)ddd, fromTable);
 			string fromKeyType = "";
 			string toKeyType = "";
 			string refTable = "";
@@ -46,7 +46,7 @@ namespace ceo190K {
 			fromSetUrl = ODataRequestBuilder.A(X, fromTable, context, dfp);
 			check = AL.IsNullOrEmpty(refTable);
 			if (!check) {
-				columns = QueryHelpers.j((IDataConnection)ddd, refTable);
+				columns = QueryHelpers.GetColumns((IDataConnection)ddd, refTable);
 				for (int index = 0; index < columns.Length; index++) {
 					check = !columns[index].GetIsKey();
 					if (!check) {
@@ -59,7 +59,7 @@ namespace ceo190K {
 			convertToGmt = ddd.eP("convertdatetimetogmt", false) ? ddd.eP("convertdatetimetogmt", false) : ddd.eP("ConvertToGMT", false);
 			version = W();
 			w.yh("odataversion", W().ToString().Replace(',', '.'));
-			T(w, QueryHelpers.Y(context, fromTable, false));
+			T(w, QueryHelpers.FindTable(context, fromTable, false));
 			w.yh("sourceid", fromSetUrl + "(" + ODataLiterals.H(fromKeyType, context.nU("fromid"), version, "", convertToGmt, f(), I(), this.Q(), "", true) + ")/");
 			w.yh("destinationentityset", navProperty);
 			check = !isCollection || !(version < 4d);

@@ -14,7 +14,7 @@ namespace ceo190K {
 			bool check;
 			try {
 				dfm = AL.ParseBool(U.GetConnectionProperty("SupportsFormulas"), dfm);
-				tableInfo = QueryHelpers.p(U, null, null, p.GetName(), true, false);
+				tableInfo = QueryHelpers.FindTable(U, null, null, p.GetName(), true, false);
 				tableKind = tableInfo.GetExtraInfo("other:TableKind");
 				tableHref = tableInfo.GetExtraInfo("other:TableHref");
 				this.r = AL.ParseBool(tableInfo.GetExtraInfo("other:SupportsOffset"), this.r);
@@ -22,8 +22,8 @@ namespace ceo190K {
 				if (!check) {
 					this.r = !AL.ParseBool(U.GetConnectionProperty("UseClientSidePaging"), false);
 				}
-				a = QueryHelpers.u(U, query.GetTable().GetCatalog(), query.GetTable().GetSchema(), query.GetTable().GetName());
-				this.j = QueryHelpers.p(U, query.GetTable().GetCatalog(), query.GetTable().GetSchema(), query.GetTable().GetName(), true, false);
+				a = QueryHelpers.GetTableColumns(U, query.GetTable().GetCatalog(), query.GetTable().GetSchema(), query.GetTable().GetName());
+				this.j = QueryHelpers.FindTable(U, query.GetTable().GetCatalog(), query.GetTable().GetSchema(), query.GetTable().GetName(), true, false);
 			}
 			catch (Exception ) {
 				tableKind = null;
@@ -57,7 +57,7 @@ namespace ceo190K {
 				} else {
 					supported = base.Uh(expression);
 					try {
-						tableInfo = QueryHelpers.p(U, null, null, p.GetName(), true, false);
+						tableInfo = QueryHelpers.FindTable(U, null, null, p.GetName(), true, false);
 						kind = tableInfo.GetExtraInfo("other:TableKind");
 						check = AL.IsNullOrEmpty(kind) || !kind.Equals("navigation_set");
 						if (!check) {
