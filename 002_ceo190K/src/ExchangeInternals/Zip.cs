@@ -95,12 +95,12 @@ namespace ceo190K {
 			} else {
 				header.mQ();
 			}
-			output.gd(header);
+			output.BeginEntry(header);
 			if (!folder) {
 				byte[] content = File.ReadAllBytes(entry.iK());
-				output.cc(content, 0, content.Length);
+				output.Write(content, 0, content.Length);
 			}
-			output.Md();
+			output.EndEntry();
 			B(index);
 		}
 
@@ -214,7 +214,7 @@ namespace ceo190K {
 		public DateTime mN() { return time; }
 	}
 
-	/// <summary>Writes entries into a ZIP archive: gd starts one, cc writes its data, Md ends it.</summary>
+	/// <summary>Writes entries into a ZIP archive: BeginEntry starts one, Write writes its data, EndEntry ends it.</summary>
 	internal sealed class ZipArchiveWriter : IDisposable {
 		private readonly ZipArchive archive;
 		private Stream current;
@@ -223,23 +223,23 @@ namespace ceo190K {
 			archive = new ZipArchive(output, ZipArchiveMode.Create, false, names);
 		}
 
-		public void gd(ZipEntryHeader header) {
-			Md();
+		public void BeginEntry(ZipEntryHeader header) {
+			EndEntry();
 			ZipArchiveEntry entry = archive.CreateEntry(header.name, header.method == 0 ? CompressionLevel.NoCompression : CompressionLevel.Optimal);
 			entry.LastWriteTime = header.time;
 			entry.ExternalAttributes = header.attributes;
 			current = entry.Open();
 		}
 
-		public void cc(byte[] buffer, int offset, int count) { current.Write(buffer, offset, count); }
+		public void Write(byte[] buffer, int offset, int count) { current.Write(buffer, offset, count); }
 
-		public void Md() {
+		public void EndEntry() {
 			if (current != null) current.Dispose();
 			current = null;
 		}
 
 		public void Dispose() {
-			Md();
+			EndEntry();
 			archive.Dispose();
 		}
 	}

@@ -153,8 +153,8 @@ namespace ceo190K {
                entry.T(8);
                entry.mQ();
                entry.Pb(16);
-               output.gd(entry);
-               output.Md();
+               output.BeginEntry(entry);
+               output.EndEntry();
                B(index);
                return;
             }
@@ -170,10 +170,10 @@ namespace ceo190K {
                entry = new ZipEntryHeader("META-INF/MANIFEST.MF");
                entry.T(8);
                entry.mQ();
-               output.gd(entry);
+               output.BeginEntry(entry);
                content = GetDefaultManifest();
-               output.cc(content,0,content.Length);
-               output.Md();
+               output.Write(content,0,content.Length);
+               output.EndEntry();
                B(index);
                return;
             }
