@@ -113,8 +113,8 @@ namespace ceo190K {
 				if (a != null) a.Dispose();
 				a = new ZipArchiveReader(ArchiveFile, NameEncoding());
 				O.Clear();
-				for (int index = 0; index < a.f(); index++) {
-					ZipEntryHeader header = a.Q(index);
+				for (int index = 0; index < a.Count(); index++) {
+					ZipEntryHeader header = a.GetHeader(index);
 					lX();
 					ZipEntry entry = (ZipEntry)O.Get(index);
 					entry.B(header.name);
@@ -136,7 +136,7 @@ namespace ceo190K {
 				if ((entry.a & 16) != 0 || entry.r().EndsWith("/", StringComparison.Ordinal)) {
 					Directory.CreateDirectory(entry.iK());
 				} else {
-					k(entry.iK(), entry.r(), a.u(index), a.Q(index).mN(), index);
+					k(entry.iK(), entry.r(), a.OpenEntry(index), a.GetHeader(index).mN(), index);
 				}
 			} catch (IOException ex) {
 				C(ex);
@@ -244,7 +244,7 @@ namespace ceo190K {
 		}
 	}
 
-	/// <summary>Reads a ZIP archive: f counts the entries, Q gives one's header, u opens its data.</summary>
+	/// <summary>Reads a ZIP archive: Count counts the entries, GetHeader gives one's header, OpenEntry opens its data.</summary>
 	internal sealed class ZipArchiveReader : IDisposable {
 		private readonly ZipArchive archive;
 
@@ -252,9 +252,9 @@ namespace ceo190K {
 			archive = new ZipArchive(new FileStream(file, FileMode.Open, FileAccess.Read), ZipArchiveMode.Read, false, names);
 		}
 
-		public int f() { return archive.Entries.Count; }
+		public int Count() { return archive.Entries.Count; }
 
-		public ZipEntryHeader Q(int index) {
+		public ZipEntryHeader GetHeader(int index) {
 			ZipArchiveEntry entry = archive.Entries[index];
 			ZipEntryHeader header = new ZipEntryHeader(entry.FullName);
 			header.time = entry.LastWriteTime.LocalDateTime;
@@ -262,7 +262,7 @@ namespace ceo190K {
 			return header;
 		}
 
-		public Stream u(int index) { return archive.Entries[index].Open(); }
+		public Stream OpenEntry(int index) { return archive.Entries[index].Open(); }
 
 		public void Dispose() { archive.Dispose(); }
 	}

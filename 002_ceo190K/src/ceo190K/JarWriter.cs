@@ -187,7 +187,7 @@ namespace ceo190K {
          bool useBase = !name.Equals("META-INF/MANIFEST.MF") && !name.Equals("/META-INF/MANIFEST.MF") || this.manifest.Equals("")||chi;
          if (!useBase) {
             try {
-               k(this.manifest, this.manifest, a.u(index), a.Q(index).mN(),index);
+               k(this.manifest, this.manifest, a.OpenEntry(index), a.GetHeader(index).mN(),index);
             } catch(IOException ex) {
                C(ex);
             }
