@@ -86,18 +86,18 @@ namespace ceo190K {
 			bool[] skip = new bool[1];
 			A(index, skip);
 			if (skip[0]) return;
-			ZipEntryHeader header = new ZipEntryHeader(entry.r());
+			ZipEntryHeader header = new ZipEntryHeader(entry.GetName());
 			header.T(8);
 			header.Pb(entry.a);
-			bool folder = (entry.a & 16) != 0 || entry.r().EndsWith("/", StringComparison.Ordinal);
-			if (!folder && File.Exists(entry.iK())) {
-				header.time = File.GetLastWriteTime(entry.iK());
+			bool folder = (entry.a & 16) != 0 || entry.GetName().EndsWith("/", StringComparison.Ordinal);
+			if (!folder && File.Exists(entry.GetFile())) {
+				header.time = File.GetLastWriteTime(entry.GetFile());
 			} else {
 				header.mQ();
 			}
 			output.BeginEntry(header);
 			if (!folder) {
-				byte[] content = File.ReadAllBytes(entry.iK());
+				byte[] content = File.ReadAllBytes(entry.GetFile());
 				output.Write(content, 0, content.Length);
 			}
 			output.EndEntry();
@@ -117,9 +117,9 @@ namespace ceo190K {
 					ZipEntryHeader header = a.GetHeader(index);
 					lX();
 					ZipEntry entry = (ZipEntry)O.Get(index);
-					entry.B(header.name);
-					entry.Z(Path.Combine(ExtractToPath, header.name.TrimStart('/')));
-					entry.K(header.attributes);
+					entry.SetName(header.name);
+					entry.SetFile(Path.Combine(ExtractToPath, header.name.TrimStart('/')));
+					entry.SetAttributes(header.attributes);
 				}
 			} catch (IOException ex) {
 				O.Clear();
@@ -133,10 +133,10 @@ namespace ceo190K {
 		protected internal virtual void wl(int index) {
 			ZipEntry entry = (ZipEntry)O.Get(index);
 			try {
-				if ((entry.a & 16) != 0 || entry.r().EndsWith("/", StringComparison.Ordinal)) {
-					Directory.CreateDirectory(entry.iK());
+				if ((entry.a & 16) != 0 || entry.GetName().EndsWith("/", StringComparison.Ordinal)) {
+					Directory.CreateDirectory(entry.GetFile());
 				} else {
-					k(entry.iK(), entry.r(), a.OpenEntry(index), a.GetHeader(index).mN(), index);
+					k(entry.GetFile(), entry.GetName(), a.OpenEntry(index), a.GetHeader(index).mN(), index);
 				}
 			} catch (IOException ex) {
 				C(ex);
@@ -186,14 +186,14 @@ namespace ceo190K {
 		internal int a;
 		internal string comment = "";
 
-		public string r() { return name; }
-		public void B(string value) { name = value ?? ""; }
+		public string GetName() { return name; }
+		public void SetName(string value) { name = value ?? ""; }
 		/// <summary>The file the entry is written from or extracted to.</summary>
-		public string iK() { return file; }
-		public void Z(string value) { file = value ?? ""; }
-		public void K(int value) { a = value; }
+		public string GetFile() { return file; }
+		public void SetFile(string value) { file = value ?? ""; }
+		public void SetAttributes(int value) { a = value; }
 		/// <summary>The entry's comment, kept with it (System.IO.Compression writes none).</summary>
-		public void j(string value) { comment = value ?? ""; }
+		public void SetComment(string value) { comment = value ?? ""; }
 	}
 
 	/// <summary>The header of an entry written or read: name, method (8 deflated, 0 stored), time, attributes, extra field.</summary>

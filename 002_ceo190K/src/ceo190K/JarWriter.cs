@@ -64,7 +64,7 @@ namespace ceo190K {
          // The scan stops as soon as both the folder and the manifest have been found; if a name
          // occurs more than once, only its first match is used.
          while(index<O.Size() && (metaInfIndex==-1 || manifestIndex==-1)) {
-            name = ((JarEntry)O.Get(index)).r();
+            name = ((JarEntry)O.Get(index)).GetName();
             skip = !name.ToUpper().Equals("META-INF/");
             if (!skip) {
                metaInfIndex = index;
@@ -86,19 +86,19 @@ namespace ceo190K {
             // The manifest is inserted at the front first, so the META-INF folder inserted after
             // it ends up ahead of it in the entry list.
             O.Insert(0,new JarEntry());
-            ((JarEntry)O.Get(0)).B("META-INF/MANIFEST.MF");
-            ((JarEntry)O.Get(0)).Z(this.manifest);
-            ((JarEntry)O.Get(0)).K(32);
-            ((JarEntry)O.Get(0)).j("");
+            ((JarEntry)O.Get(0)).SetName("META-INF/MANIFEST.MF");
+            ((JarEntry)O.Get(0)).SetFile(this.manifest);
+            ((JarEntry)O.Get(0)).SetAttributes(32);
+            ((JarEntry)O.Get(0)).SetComment("");
             manifestIndex = 0;
          }
          skip = !(metaInfIndex==-1);
          if (!skip) {
             O.Insert(0,new JarEntry());
-            ((JarEntry)O.Get(0)).B("META-INF/");
-            ((JarEntry)O.Get(0)).Z("");
-            ((JarEntry)O.Get(0)).K(16);
-            ((JarEntry)O.Get(0)).j("");
+            ((JarEntry)O.Get(0)).SetName("META-INF/");
+            ((JarEntry)O.Get(0)).SetFile("");
+            ((JarEntry)O.Get(0)).SetAttributes(16);
+            ((JarEntry)O.Get(0)).SetComment("");
             // Inserting the folder at index 0 shifted the manifest down by one, so its index must
             // follow.
             manifestIndex++;
@@ -107,12 +107,12 @@ namespace ceo190K {
          // text, the existing content is left alone.
          skip = this.manifest.Equals("");
          if (!skip) {
-            ((JarEntry)O.Get(manifestIndex)).Z(this.manifest);
+            ((JarEntry)O.Get(manifestIndex)).SetFile(this.manifest);
          }
          this.writeMetaInfDirectory = true;
          // This is checked after the text above has been applied, so a default manifest is written
          // only when the entry still has no content.
-         writeDefaultManifest = ((JarEntry)O.Get(manifestIndex)).iK().Equals("");
+         writeDefaultManifest = ((JarEntry)O.Get(manifestIndex)).GetFile().Equals("");
          base.ld();
       }
       public override void lM() {
@@ -122,19 +122,19 @@ namespace ceo190K {
          this.manifest = "";
          int index = 0;
          while(index<O.Size()) {
-            String name = ((JarEntry)O.Get(index)).r().ToUpper();
+            String name = ((JarEntry)O.Get(index)).GetName().ToUpper();
             // Manifest names are matched without regard to case and with or without a leading
             // slash; only the first match is read.
             bool skip = !name.Equals("META-INF/MANIFEST.MF") && !name.Equals("/META-INF/MANIFEST.MF");
             if (!skip) {
-               this.manifest = ((JarEntry)O.Get(index)).iK();
+               this.manifest = ((JarEntry)O.Get(index)).GetFile();
                break;
             }
             index++;
          }
       }
       protected internal override void Ft(int index,ZipArchiveWriter output) {
-         String name = ((JarEntry)O.Get(index)).r().ToUpper();
+         String name = ((JarEntry)O.Get(index)).GetName().ToUpper();
          ZipEntryHeader entry;
          byte[] content;
          // Both flags are cleared on first use, so the folder and the default manifest are each
@@ -181,7 +181,7 @@ namespace ceo190K {
          base.Ft(index,output);
       }
       protected internal override void wl(int index) {
-         String name = ((JarEntry)O.Get(index)).r().ToUpper();
+         String name = ((JarEntry)O.Get(index)).GetName().ToUpper();
          // A manifest entry is produced from the stored manifest text rather than through the base
          // path, unless that text is empty or chi is set.
          bool useBase = !name.Equals("META-INF/MANIFEST.MF") && !name.Equals("/META-INF/MANIFEST.MF") || this.manifest.Equals("")||chi;
