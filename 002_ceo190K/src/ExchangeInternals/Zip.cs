@@ -87,13 +87,13 @@ namespace ceo190K {
 			A(index, skip);
 			if (skip[0]) return;
 			ZipEntryHeader header = new ZipEntryHeader(entry.GetName());
-			header.T(8);
-			header.Pb(entry.a);
+			header.SetMethod(8);
+			header.SetAttributes(entry.a);
 			bool folder = (entry.a & 16) != 0 || entry.GetName().EndsWith("/", StringComparison.Ordinal);
 			if (!folder && File.Exists(entry.GetFile())) {
 				header.time = File.GetLastWriteTime(entry.GetFile());
 			} else {
-				header.mQ();
+				header.DateNow();
 			}
 			output.BeginEntry(header);
 			if (!folder) {
@@ -136,7 +136,7 @@ namespace ceo190K {
 				if ((entry.a & 16) != 0 || entry.GetName().EndsWith("/", StringComparison.Ordinal)) {
 					Directory.CreateDirectory(entry.GetFile());
 				} else {
-					k(entry.GetFile(), entry.GetName(), a.OpenEntry(index), a.GetHeader(index).mN(), index);
+					k(entry.GetFile(), entry.GetName(), a.OpenEntry(index), a.GetHeader(index).GetTime(), index);
 				}
 			} catch (IOException ex) {
 				C(ex);
@@ -206,12 +206,12 @@ namespace ceo190K {
 		internal byte[] extra = new byte[0];
 
 		public ZipEntryHeader(string name) { this.name = name; }
-		public void PP(byte[] value) { extra = value ?? new byte[0]; }
-		public void T(int value) { method = value; }
+		public void SetExtra(byte[] value) { extra = value ?? new byte[0]; }
+		public void SetMethod(int value) { method = value; }
 		/// <summary>Dates the entry now.</summary>
-		public void mQ() { time = DateTime.Now; }
-		public void Pb(int value) { attributes = value; }
-		public DateTime mN() { return time; }
+		public void DateNow() { time = DateTime.Now; }
+		public void SetAttributes(int value) { attributes = value; }
+		public DateTime GetTime() { return time; }
 	}
 
 	/// <summary>Writes entries into a ZIP archive: BeginEntry starts one, Write writes its data, EndEntry ends it.</summary>

@@ -149,10 +149,10 @@ namespace ceo190K {
                this.writeMetaInfDirectory = false;
                entry = new ZipEntryHeader("META-INF/");
                // The folder entry carries the Java archive signature bytes set up in InitJarMagic.
-               entry.PP(jarMagic);
-               entry.T(8);
-               entry.mQ();
-               entry.Pb(16);
+               entry.SetExtra(jarMagic);
+               entry.SetMethod(8);
+               entry.DateNow();
+               entry.SetAttributes(16);
                output.BeginEntry(entry);
                output.EndEntry();
                B(index);
@@ -168,8 +168,8 @@ namespace ceo190K {
                A(entryIndex,flags);
                writeDefaultManifest = false;
                entry = new ZipEntryHeader("META-INF/MANIFEST.MF");
-               entry.T(8);
-               entry.mQ();
+               entry.SetMethod(8);
+               entry.DateNow();
                output.BeginEntry(entry);
                content = GetDefaultManifest();
                output.Write(content,0,content.Length);
@@ -187,7 +187,7 @@ namespace ceo190K {
          bool useBase = !name.Equals("META-INF/MANIFEST.MF") && !name.Equals("/META-INF/MANIFEST.MF") || this.manifest.Equals("")||chi;
          if (!useBase) {
             try {
-               k(this.manifest, this.manifest, a.OpenEntry(index), a.GetHeader(index).mN(),index);
+               k(this.manifest, this.manifest, a.OpenEntry(index), a.GetHeader(index).GetTime(),index);
             } catch(IOException ex) {
                C(ex);
             }
