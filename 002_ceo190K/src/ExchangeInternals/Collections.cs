@@ -5,27 +5,21 @@ using System.Collections.Specialized;
 
 namespace ceo190K {
 	/// <summary>
-	/// The part's list: a List with the short members its callers use (FP reads an entry, f counts).
+	/// The part's list: a List with the short members its callers use (Get reads an entry, Size counts).
 	/// </summary>
 	internal class SimpleList<T> : List<T> {
 		public SimpleList() { }
 		public SimpleList(IEnumerable<T> items) : base(items) { }
-		public T FP(int index) { return this[index]; }
-		/// <summary>Inserts an entry at a place.</summary>
-		public void A(int index, T item) { Insert(index, item); }
-		public int f() { return Count; }
-		/// <summary>The entries as an array.</summary>
-		public T[] Q() { return ToArray(); }
-		/// <summary>Adds the entries of another list.</summary>
-		public void N(IEnumerable<T> items) { AddRange(items); }
+		public T Get(int index) { return this[index]; }
+		public int Size() { return Count; }
 		/// <summary>The engine's list (as the data connection lists its property names) as the part's.</summary>
 		public static implicit operator SimpleList<T>(ODataProvider.ValueList<T> items) {
 			return items == null ? null : new SimpleList<T>(items);
 		}
 		/// <summary>The entries as an array of the given element type.</summary>
-		public T[] m(Type elementType) { return ToArray(); }
+		public T[] ToArray(Type elementType) { return ToArray(); }
 		/// <summary>A cursor over a copy of the entries (MoveNext, get_Current).</summary>
-		public Cursor C() { return new Cursor(ToArray()); }
+		public Cursor GetCursor() { return new Cursor(ToArray()); }
 
 		internal sealed class Cursor : ICursor<T>, IDisposable {
 			private readonly T[] items;
@@ -40,42 +34,39 @@ namespace ceo190K {
 	}
 
 	/// <summary>
-	/// The part's untyped list over an ArrayList: u counts, m and B read an entry.
+	/// The part's untyped list over an ArrayList: Size counts, Get reads an entry.
 	/// </summary>
 	internal class ObjectList : ArrayList {
 		public ObjectList() { }
 		public ObjectList(ICollection items) : base(items) { }
 		public ObjectList(int capacity) : base(capacity) { }
-		public int u() { return Count; }
-		public object m(int index) { return this[index]; }
-		public object B(int index) { return this[index]; }
-		/// <summary>Inserts an entry at a place.</summary>
-		public void m(int index, object value) { Insert(index, value); }
+		public int Size() { return Count; }
+		public object Get(int index) { return this[index]; }
 		/// <summary>The last entry.</summary>
-		public object x() { return Count == 0 ? null : this[Count - 1]; }
+		public object Last() { return Count == 0 ? null : this[Count - 1]; }
 		/// <summary>Sets the entry at a place.</summary>
-		public void I(object value, int index) { this[index] = value; }
+		public void Set(object value, int index) { this[index] = value; }
 	}
 
 	/// <summary>
-	/// The part's typed map over a Hashtable (tk puts, E gets, as its callers use them).
+	/// The part's typed map over a Hashtable (Put puts, Get gets, Take removes a key and returns its value).
 	/// </summary>
 	internal class TypedHashtable<TKey, TValue> : Hashtable {
-		public TValue E(TKey key) {
+		public TValue Get(TKey key) {
 			object value = base[key];
 			return value == null ? default(TValue) : (TValue)value;
 		}
 		/// <summary>Removes a key and returns the value it had.</summary>
-		public TValue o(TKey key) {
-			TValue value = E(key);
+		public TValue Take(TKey key) {
+			TValue value = Get(key);
 			base.Remove(key);
 			return value;
 		}
 		/// <summary>The count of entries.</summary>
-		public int m() { return Count; }
+		public int Size() { return Count; }
 		/// <summary>A cursor over the keys.</summary>
-		public KeyCursor I() { return new KeyCursor(Keys); }
-		public TValue tk(TKey key, TValue value) {
+		public KeyCursor GetKeyCursor() { return new KeyCursor(Keys); }
+		public TValue Put(TKey key, TValue value) {
 			object previous = base[key];
 			base[key] = value;
 			return previous == null ? default(TValue) : (TValue)previous;
@@ -83,20 +74,20 @@ namespace ceo190K {
 	}
 
 	/// <summary>
-	/// String-keyed map that keeps insertion order and ignores case in its keys: j puts, p gets.
+	/// String-keyed map that keeps insertion order and ignores case in its keys: Put puts, Get gets.
 	/// Mapping lists (xpath to column) and name lookups both use it.
 	/// </summary>
 	internal class OrderedNameMap : IEnumerable {
 		private readonly OrderedDictionary entries = new OrderedDictionary(StringComparer.OrdinalIgnoreCase);
 
-		public void j(string key, object value) {
+		public void Put(string key, object value) {
 			entries[key] = value;
 		}
-		public object p(string key) {
+		public object Get(string key) {
 			return key == null ? null : entries[key];
 		}
-		public object p(object key) {
-			return p(key as string);
+		public object Get(object key) {
+			return Get(key as string);
 		}
 		public bool ContainsKey(string key) {
 			return key != null && entries.Contains(key);
@@ -114,11 +105,11 @@ namespace ceo190K {
 			get { return entries.Count; }
 		}
 		/// <summary>The count of entries.</summary>
-		public int o() {
+		public int Size() {
 			return entries.Count;
 		}
 		/// <summary>A cursor over the keys.</summary>
-		public KeyCursor N() {
+		public KeyCursor GetKeyCursor() {
 			return new KeyCursor(Keys());
 		}
 		public string[] Keys() {

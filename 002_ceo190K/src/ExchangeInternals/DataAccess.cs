@@ -39,12 +39,12 @@ namespace ceo190K {
 
 		/// <summary>Whether the connection reads Microsoft Graph (Schema=MSGraph), whose statements run the OUTLOOKADOOPS procedures.</summary>
 		private bool Graph {
-			get { return AL.tS(connection.GetConnectionProperty("schema"), "msgraph"); }
+			get { return AL.EqualsIgnoreCase(connection.GetConnectionProperty("schema"), "msgraph"); }
 		}
 
 		/// <summary>Whether SupportEnhancedSQL is on, so that the in-memory rest of a query (EnhancedDataAccess) applies what the request leaves out.</summary>
 		private bool Enhanced {
-			get { return AL.tH(connection.GetConnectionProperty("supportenhancedsql"), true); }
+			get { return AL.ParseBool(connection.GetConnectionProperty("supportenhancedsql"), true); }
 		}
 
 		/// <summary>The input of a Graph procedure: the Graph root as its url.</summary>
@@ -58,7 +58,7 @@ namespace ceo190K {
 
 		public override IResultSet ExecuteQuery(SQLQuery query, QueryParameterCollection parameters, int behavior) {
 			SqlParser parser = query.GetQuery();
-			QueryStat stats = OE.Y(Data.yZ(), parser.GetOriginal());
+			QueryStat stats = QueryStatLog.Y(Data.yZ(), parser.GetOriginal());
 			try {
 				IResultSet result = Run(query, parser, parameters, behavior);
 				stats.bgj = Math.Max(0, result.GetRowsAffected());
@@ -93,7 +93,7 @@ namespace ceo190K {
 				List<ColumnInfo> columns = new List<ColumnInfo>();
 				foreach (OperationItem row in outputs) {
 					foreach (string output in row.nO()) {
-						if (!columns.Exists(c => StringHelpers.I(c.GetColumnName(), output))) {
+						if (!columns.Exists(c => StringHelpers.EqualsIgnoreCase(c.GetColumnName(), output))) {
 							columns.Add(new ColumnInfo(output, ColumnInfo.DATA_TYPE_VARCHAR, 2000));
 						}
 					}
@@ -116,7 +116,7 @@ namespace ceo190K {
 					}
 				}
 			}
-			bool attendees = StringHelpers.I(table, "Calendar_RequiredAttendees") || StringHelpers.I(table, "Calendar_OptionalAttendees");
+			bool attendees = StringHelpers.EqualsIgnoreCase(table, "Calendar_RequiredAttendees") || StringHelpers.EqualsIgnoreCase(table, "Calendar_OptionalAttendees");
 			string name;
 			switch (parser.GetStatementType()) {
 				case StatementType.SELECT: name = Graph ? "EXECUTESEARCH" : "SELECT"; break;
@@ -129,7 +129,7 @@ namespace ceo190K {
 			if (Graph && parser.GetSelect() != null) {
 				// A page that names the next one (rows@next) is followed by a run for that page.
 				List<OperationItem> all = new List<OperationItem>(rows);
-				for (string next = Next(rows); !AL.fM(next); next = Next(rows)) {
+				for (string next = Next(rows); !AL.IsNullOrEmpty(next); next = Next(rows)) {
 					values.yc("rows@next", next);
 					rows = Data.RunProcedure(Procedure(GraphOperations + name), parser, values);
 					all.AddRange(rows);
@@ -143,7 +143,7 @@ namespace ceo190K {
 				SharePointProvider.RequestParameters pseudo = new SharePointProvider.RequestParameters();
 				pseudo.Add("ispseudocolumn", "true");
 				foreach (string input in inputs ? values.nO() : new string[0]) {
-					if (!Array.Exists(tableColumns, c => StringHelpers.I(c.GetColumnName(), input))) {
+					if (!Array.Exists(tableColumns, c => StringHelpers.EqualsIgnoreCase(c.GetColumnName(), input))) {
 						columns.Add(new ColumnInfo(new ColumnInfo(input, ColumnInfo.DATA_TYPE_VARCHAR, 2000), pseudo));
 					}
 				}
@@ -151,7 +151,7 @@ namespace ceo190K {
 			}
 			int affected = 0;
 			foreach (OperationItem row in rows) {
-				affected += AL.tm(row.nX("@affectedrows"), 0);
+				affected += AL.ParseInt(row.nX("@affectedrows"), 0);
 			}
 			return new ItemResultSet(new ColumnInfo[0], new OperationItem[0], affected, -1);
 		}
@@ -180,7 +180,7 @@ namespace ceo190K {
 		}
 
 		internal static IOperation Procedure(string key) {
-			Type type = ExchangeProviderConfig.I.E(key);
+			Type type = ExchangeProviderConfig.I.Get(key);
 			if (type == null) {
 				throw new OperationException("", XI.u("The operation [{0}] has not been mapped.", key));
 			}
@@ -202,7 +202,7 @@ namespace ceo190K {
 			}
 			foreach (SqlColumn c in list) {
 				foreach (ColumnInfo column in columns) {
-					if (StringHelpers.I(column.GetColumnName(), c.GetColumnName())) {
+					if (StringHelpers.EqualsIgnoreCase(column.GetColumnName(), c.GetColumnName())) {
 						chosen.Add(column);
 					}
 				}
@@ -222,7 +222,7 @@ namespace ceo190K {
 			}
 
 			protected override SqlColumn Visit(SqlColumn column) {
-				if (column is SqlGeneralColumn && !Array.Exists(columns, c => StringHelpers.I(c.GetColumnName(), column.GetColumnName())) && !Array.Exists(Inputs, i => StringHelpers.I(i, column.GetColumnName()))) {
+				if (column is SqlGeneralColumn && !Array.Exists(columns, c => StringHelpers.EqualsIgnoreCase(c.GetColumnName(), column.GetColumnName())) && !Array.Exists(Inputs, i => StringHelpers.EqualsIgnoreCase(i, column.GetColumnName()))) {
 					throw new OperationException("", XI.u("The column {0} does not exist.", column.GetColumnName()));
 				}
 				return base.Visit(column);
@@ -280,11 +280,11 @@ namespace ceo190K {
 		public override IResultSet ExecuteQuery(SQLQuery query, QueryParameterCollection parameters, int behavior) {
 			SqlParser parser = query.GetQuery();
 			SqlStatement statement = parser.IsStoredProcedure() ? null : parser.GetStatement();
-			bool ews = statement != null && statement.GetTableName() != null && !statement.GetTableName().StartsWith("sys_", StringComparison.OrdinalIgnoreCase) && !AL.tS(connection.GetConnectionProperty("schema"), "msgraph");
+			bool ews = statement != null && statement.GetTableName() != null && !statement.GetTableName().StartsWith("sys_", StringComparison.OrdinalIgnoreCase) && !AL.EqualsIgnoreCase(connection.GetConnectionProperty("schema"), "msgraph");
 			if (SqlMemoryQuery.IsEnhanced(query) || (ews && statement is SqlSelectStatement && statement.GetCriteria() != null)) {
 				return new SqlMemoryQuery(next, true, false).ExecuteQuery(query, parameters, behavior);
 			}
-			if (!ews || (parser.GetStatementType() != StatementType.UPDATE && parser.GetStatementType() != StatementType.DELETE) || StringHelpers.I(statement.GetTableName(), "Calendar_RequiredAttendees") || StringHelpers.I(statement.GetTableName(), "Calendar_OptionalAttendees") || StringHelpers.I(statement.GetTableName(), "Folders")) {
+			if (!ews || (parser.GetStatementType() != StatementType.UPDATE && parser.GetStatementType() != StatementType.DELETE) || StringHelpers.EqualsIgnoreCase(statement.GetTableName(), "Calendar_RequiredAttendees") || StringHelpers.EqualsIgnoreCase(statement.GetTableName(), "Calendar_OptionalAttendees") || StringHelpers.EqualsIgnoreCase(statement.GetTableName(), "Folders")) {
 				return base.ExecuteQuery(query, parameters, behavior);
 			}
 			SqlSelectStatement select = new SqlSelectStatement(statement.GetDialectProcessor());
@@ -313,7 +313,7 @@ namespace ceo190K {
 				return and.GetLogicOp() == SqlLogicalOperator.And ? Inputs(and.GetRight(), Inputs(and.GetLeft(), condition, columns), columns) : condition;
 			}
 			SqlGeneralColumn column = where is SqlCriteria ? ((SqlCriteria)where).GetLeft() as SqlGeneralColumn : null;
-			return column == null || Array.Exists(columns, c => StringHelpers.I(c.GetColumnName(), column.GetColumnName())) ? condition : new SqlCondition(condition, SqlLogicalOperator.And, where);
+			return column == null || Array.Exists(columns, c => StringHelpers.EqualsIgnoreCase(c.GetColumnName(), column.GetColumnName())) ? condition : new SqlCondition(condition, SqlLogicalOperator.And, where);
 		}
 	}
 
@@ -377,7 +377,7 @@ namespace ceo190K {
 			}
 			string text = row.nX(name);
 			switch (dataType) {
-				case ColumnInfo.DATA_TYPE_BOOLEAN: return AL.tH(text, false);
+				case ColumnInfo.DATA_TYPE_BOOLEAN: return AL.ParseBool(text, false);
 				case ColumnInfo.DATA_TYPE_INTEGER: return int.Parse(text, CultureInfo.InvariantCulture);
 				case ColumnInfo.DATA_TYPE_DATE:
 				case ColumnInfo.DATA_TYPE_TIMESTAMP: return DateTime.Parse(text, CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal | DateTimeStyles.AssumeUniversal);

@@ -23,7 +23,7 @@ namespace ceo190K {
 		private bool inTransaction;
 		private int isolationLevel;
 		private Wj.Ge log;
-		private Ld schemaDefinition;
+		private ISchemaDefinitionSource schemaDefinition;
 		/// <summary>The information of the last result (such as the rows it affected), by name.</summary>
 		internal readonly Dictionary<string, object> LastResult = new Dictionary<string, object>();
 
@@ -65,7 +65,7 @@ namespace ceo190K {
 			}
 		}
 		/// <summary>Sets the schema definitions to read; null clears them.</summary>
-		internal void Y(Ld definitions) {
+		internal void Y(ISchemaDefinitionSource definitions) {
 			schemaDefinition = definitions;
 		}
 		/// <summary>The isolation level of the next transaction.</summary>
@@ -97,7 +97,7 @@ namespace ceo190K {
 			foreach (KeyValuePair<string, string> property in properties) {
 				input.yc(property.Key, property.Value);
 			}
-			AL.OW(values, input, true);
+			AL.CopyAttributes(values, input, true);
 			OperationContext context = new OperationContext(input);
 			context.Put("connection", this);
 			context.Put("query", query);
@@ -114,10 +114,10 @@ namespace ceo190K {
 			return rows;
 		}
 
-		/// <summary>Takes over the connection properties (names already normalised by AL.Md).</summary>
+		/// <summary>Takes over the connection properties (names already normalised by AL.PropertyKey).</summary>
 		internal void S(OrderedNameMap values) {
 			foreach (string key in values.Keys()) {
-				properties[key] = Convert.ToString(values.p(key), CultureInfo.InvariantCulture);
+				properties[key] = Convert.ToString(values.Get(key), CultureInfo.InvariantCulture);
 			}
 		}
 
@@ -146,7 +146,7 @@ namespace ceo190K {
 
 		/// <summary>The data access chain the connection's statements run through (ExchangeProviderConfig.m).</summary>
 		internal IDataAccess iO() {
-			DataAccessOptions options = AL.tH(GetConnectionProperty("supportenhancedsql"), true) ? DataAccessOptions.EnhancedQuery : DataAccessOptions.Default;
+			DataAccessOptions options = AL.ParseBool(GetConnectionProperty("supportenhancedsql"), true) ? DataAccessOptions.EnhancedQuery : DataAccessOptions.Default;
 			return ExchangeProviderConfig.m(this, options);
 		}
 
@@ -180,7 +180,7 @@ namespace ceo190K {
 
 		/// <summary>Whether the provider's capability list (ProviderInfo.I) names the capability.</summary>
 		internal bool IV(string capability) {
-			return Array.Exists(ProviderInfo.I().Split(','), c => StringHelpers.I(c.Trim(), capability));
+			return Array.Exists(ProviderInfo.I().Split(','), c => StringHelpers.EqualsIgnoreCase(c.Trim(), capability));
 		}
 
 		internal CatalogInfo[] Q() {
@@ -195,7 +195,7 @@ namespace ceo190K {
 		internal TableListing l(string catalog, string schema, string table, string[] tableTypes, TableListingOptions options) {
 			List<TableInfo> found = new List<TableInfo>();
 			foreach (TableInfo info in GetTables(catalog, schema, table)) {
-				if (tableTypes == null || tableTypes.Length == 0 || Array.Exists(tableTypes, t => StringHelpers.I(t, info.GetTableType()))) {
+				if (tableTypes == null || tableTypes.Length == 0 || Array.Exists(tableTypes, t => StringHelpers.EqualsIgnoreCase(t, info.GetTableType()))) {
 					found.Add(info);
 				}
 			}
@@ -228,7 +228,7 @@ namespace ceo190K {
 		}
 
 		internal ColumnInfo[] J(string catalog, string schema, string table, ColumnListingOptions options) {
-			if (!AL.fM(table)) {
+			if (!AL.IsNullOrEmpty(table)) {
 				return GetColumns(catalog, schema, table);
 			}
 			List<ColumnInfo> all = new List<ColumnInfo>();
@@ -247,8 +247,8 @@ namespace ceo190K {
 			return new ProcedureListing(GetProcedures(catalog, schema, procedure));
 		}
 
-		internal Oq ml(string catalog, string schema, string procedure) {
-			return new Oq(GetProcedureParameters(catalog, schema, procedure));
+		internal ProcedureParameterListing ml(string catalog, string schema, string procedure) {
+			return new ProcedureParameterListing(GetProcedureParameters(catalog, schema, procedure));
 		}
 
 		/// <summary>The indexes of the tables: the key column of each is its primary key.</summary>
@@ -277,12 +277,12 @@ namespace ceo190K {
 
 		/// <summary>A property read as an integer, with a default.</summary>
 		internal int G(string name, int defaultValue) {
-			return AL.tm(GetConnectionProperty(name), defaultValue);
+			return AL.ParseInt(GetConnectionProperty(name), defaultValue);
 		}
 
 		/// <summary>A property read as a boolean, with a default.</summary>
 		internal bool eP(string name, bool defaultValue) {
-			return AL.tH(GetConnectionProperty(name), defaultValue);
+			return AL.ParseBool(GetConnectionProperty(name), defaultValue);
 		}
 
 		public string GetCatalogName() {
@@ -299,7 +299,7 @@ namespace ceo190K {
 			}
 			List<TableInfo> found = new List<TableInfo>();
 			foreach (string name in tables.Keys) {
-				if (AL.fM(table) || StringHelpers.I(name, table)) {
+				if (AL.IsNullOrEmpty(table) || StringHelpers.EqualsIgnoreCase(name, table)) {
 					found.Add(new TableInfo(GetCatalogName(), GetSchemaName(), name, "TABLE", null, "", false, null));
 				}
 			}
@@ -315,7 +315,7 @@ namespace ceo190K {
 
 		/// <summary>Whether the connection reads Microsoft Graph (Schema=MSGraph): its tables, views and columns are what the Graph procedures list.</summary>
 		internal bool Graph {
-			get { return AL.tS(GetConnectionProperty("schema"), "msgraph"); }
+			get { return AL.EqualsIgnoreCase(GetConnectionProperty("schema"), "msgraph"); }
 		}
 
 		private TableInfo[] graphTables;
@@ -332,10 +332,10 @@ namespace ceo190K {
 		}
 
 		private static TableInfo[] Named(TableInfo[] tables, string name) {
-			if (AL.fM(name)) {
+			if (AL.IsNullOrEmpty(name)) {
 				return tables;
 			}
-			return Array.FindAll(tables, t => StringHelpers.I(t.GetTableName(), name));
+			return Array.FindAll(tables, t => StringHelpers.EqualsIgnoreCase(t.GetTableName(), name));
 		}
 
 		/// <summary>The tables or views a Graph procedure lists (TableName, Description and the other values as extra information).</summary>
@@ -361,7 +361,7 @@ namespace ceo190K {
 			}
 			List<ColumnInfo> columns = new List<ColumnInfo>();
 			foreach (OperationItem row in RunGraph("LISTCOLUMNS", table)) {
-				if (!AL.fM(row.nX("TableName")) && !StringHelpers.I(row.nX("TableName"), table)) {
+				if (!AL.IsNullOrEmpty(row.nX("TableName")) && !StringHelpers.EqualsIgnoreCase(row.nX("TableName"), table)) {
 					continue;
 				}
 				RequestParameters extra = new RequestParameters();
@@ -370,11 +370,11 @@ namespace ceo190K {
 						extra.Add(name, row.nX(name));
 					}
 				}
-				string type = AL.tN(row.nX("DataTypeName"), "string");
-				bool key = AL.tH(row.nX("IsKey"), false);
-				columns.Add(new ColumnInfo(columns.Count, null, GetCatalogName(), GetSchemaName(), table, null, row.nX("ColumnName"), null, DataTypeNames.A(type), AL.tm(row.nX("ColumnSize"), 0),
-					AL.tm(row.nX("NumericPrecision"), 0), AL.tm(row.nX("NumericScale"), 0), type, false, true, false, AL.tH(row.nX("IsNullable"), true), AL.tH(row.nX("IsReadOnly"), false), key, false,
-					row.nX("Description"), AL.fM(row.nX("References")) ? null : row.nX("References"), extra));
+				string type = AL.DefaultIfEmpty(row.nX("DataTypeName"), "string");
+				bool key = AL.ParseBool(row.nX("IsKey"), false);
+				columns.Add(new ColumnInfo(columns.Count, null, GetCatalogName(), GetSchemaName(), table, null, row.nX("ColumnName"), null, DataTypeNames.DataType(type), AL.ParseInt(row.nX("ColumnSize"), 0),
+					AL.ParseInt(row.nX("NumericPrecision"), 0), AL.ParseInt(row.nX("NumericScale"), 0), type, false, true, false, AL.ParseBool(row.nX("IsNullable"), true), AL.ParseBool(row.nX("IsReadOnly"), false), key, false,
+					row.nX("Description"), AL.IsNullOrEmpty(row.nX("References")) ? null : row.nX("References"), extra));
 			}
 			return graphColumns[table] = columns.ToArray();
 		}
@@ -392,7 +392,7 @@ namespace ceo190K {
 				return GraphColumns(table);
 			}
 			foreach (KeyValuePair<string, ColumnInfo[]> entry in tables) {
-				if (StringHelpers.I(entry.Key, table)) {
+				if (StringHelpers.EqualsIgnoreCase(entry.Key, table)) {
 					return entry.Value;
 				}
 			}
@@ -404,7 +404,7 @@ namespace ceo190K {
 			List<SpInfo> found = new List<SpInfo>();
 			foreach (string key in ExchangeProviderConfig.I.Keys) {
 				string name = key.Substring(key.LastIndexOf('.') + 1);
-				if ((AL.fM(procedure) || StringHelpers.I(name, procedure)) && !found.Exists(p => StringHelpers.I(p.GetProcedureName(), name))) {
+				if ((AL.IsNullOrEmpty(procedure) || StringHelpers.EqualsIgnoreCase(name, procedure)) && !found.Exists(p => StringHelpers.EqualsIgnoreCase(p.GetProcedureName(), name))) {
 					found.Add(new SpInfo(GetCatalogName(), GetSchemaName(), name, "PROCEDURE", null, null));
 				}
 			}

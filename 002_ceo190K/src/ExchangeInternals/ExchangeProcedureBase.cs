@@ -26,7 +26,7 @@ namespace ceo190K {
 			y = (IDataConnection)context.nn("connection");
 			O = (SqlParser)context.nn("query");
 			r = context.qJ();
-			AL.OW(context.qa(), r, true);
+			AL.CopyAttributes(context.qa(), r, true);
 			if (!hasTable || O == null) {
 				return;
 			}
@@ -41,7 +41,7 @@ namespace ceo190K {
 			}
 			P = readOnly.ToArray();
 			U = new EwsRestrictionBuilder(statement, djh, O.GetStatementType(), false);
-			U.enhancedSql = AL.tH(y.GetConnectionProperty("supportenhancedsql"), true);
+			U.enhancedSql = AL.ParseBool(y.GetConnectionProperty("supportenhancedsql"), true);
 		}
 
 		/// <summary>The path of a table's items in an EWS response, such as "/Items/CalendarItem".</summary>
@@ -52,7 +52,7 @@ namespace ceo190K {
 		/// <summary>The position of a name in a list, case ignored; -1 when absent.</summary>
 		public static int m(string[] names, string name) {
 			for (int i = 0; i < names.Length; i++) {
-				if (StringHelpers.I(names[i], name)) {
+				if (StringHelpers.EqualsIgnoreCase(names[i], name)) {
 					return i;
 				}
 			}
@@ -71,21 +71,21 @@ namespace ceo190K {
 				case ColumnInfo.DATA_TYPE_TIME:
 					return "edm.time";
 				default:
-					return AL.tN(column.GetDataTypeName(), "");
+					return AL.DefaultIfEmpty(column.GetDataTypeName(), "");
 			}
 		}
 
 		/// <summary>The ids of the items a FindItem with this restriction returns, joined by commas.</summary>
 		protected internal string x(string table, string filter) {
 			OperationItem request = w.qJ();
-			AL.OW(r, request, true);
+			AL.CopyAttributes(r, request, true);
 			request.yc("foldername", table.ToLower());
 			request.yc("select", "itemid");
 			request.yc("filter", filter ?? "");
 			List<string> ids = new List<string>();
 			foreach (OperationItem item in w.Ug(new FindItemOperation(), request)) {
 				foreach (string name in item.nO()) {
-					if (name.EndsWith(":itemid@id", StringComparison.OrdinalIgnoreCase) && !AL.fM(item.nX(name))) {
+					if (name.EndsWith(":itemid@id", StringComparison.OrdinalIgnoreCase) && !AL.IsNullOrEmpty(item.nX(name))) {
 						ids.Add(item.nX(name));
 					}
 				}
@@ -96,7 +96,7 @@ namespace ceo190K {
 		/// <summary>The change key of one item, read with GetItem.</summary>
 		protected internal string j(string table, string itemId) {
 			OperationItem request = w.qJ();
-			AL.OW(r, request, true);
+			AL.CopyAttributes(r, request, true);
 			request.yc("foldername", table.ToLower());
 			request.yc("itemid", itemId);
 			request.yc("select", "ChangeKey");
@@ -105,7 +105,7 @@ namespace ceo190K {
 			request.yh("fielduri#", "item:ItemId");
 			request.yh("fieldindex#", "");
 			foreach (OperationItem item in w.Ug(new GetItemOperation(), request)) {
-				if (!AL.fM(item.nX("ews:ChangeKey"))) {
+				if (!AL.IsNullOrEmpty(item.nX("ews:ChangeKey"))) {
 					return item.nX("ews:ChangeKey");
 				}
 			}
@@ -115,13 +115,13 @@ namespace ceo190K {
 		/// <summary>The change key of a folder, read with GetFolder.</summary>
 		protected internal string GetFolderChangeKey(string table, string folderId) {
 			OperationItem request = w.qJ();
-			AL.OW(r, request, true);
+			AL.CopyAttributes(r, request, true);
 			request.yc("foldername", table.ToLower());
 			request.yc("folderid", folderId);
 			request.yh("fieldname#", "FolderChangeKey");
 			request.yh("fieldotherxpath#", "/Folders/Folder/FolderId@ChangeKey");
 			foreach (OperationItem item in w.Ug(new GetFolderOperation(), request)) {
-				if (!AL.fM(item.nX("ews:FolderChangeKey"))) {
+				if (!AL.IsNullOrEmpty(item.nX("ews:FolderChangeKey"))) {
 					return item.nX("ews:FolderChangeKey");
 				}
 			}

@@ -9,7 +9,7 @@ namespace ceo190K {
 		/// <summary>The Graph root of a connection: its Server, else the Graph service (v1.0); it ends in '/'.</summary>
 		public static string V(IDataConnection connection) {
 			string root = connection == null ? null : connection.GetConnectionProperty("Server");
-			if (AL.fM(root)) {
+			if (AL.IsNullOrEmpty(root)) {
 				root = "https://graph.microsoft.com/v1.0/";
 			}
 			return root.EndsWith("/") ? root : root + "/";
@@ -31,7 +31,7 @@ namespace ceo190K {
 			translator.p(query.GetSelect().GetCriteria());
 			ddq = translator;
 			v = ddr = translator.B();
-			dds = AL.tN(translator.W(), "entityhref");
+			dds = AL.DefaultIfEmpty(translator.W(), "entityhref");
 			w.yh("format", "JSON");
 			dde = "4.0";
 			T(h);
@@ -70,14 +70,14 @@ namespace ceo190K {
 		/// <summary>The set columns as propertyname#, propertyvalue#, propertytype# (a complex part as type|type).</summary>
 		private void Properties(SqlParser query) {
 			if (query.GetStatement().GetColumns() == null || query.GetStatementType() == StatementType.DELETE) return;
-			ColumnInfo[] columns = QueryHelpers.j(ddd, table);
+			ColumnInfo[] columns = QueryHelpers.GetColumns(ddd, table);
 			foreach (SqlColumn column in query.GetStatement().GetColumns()) {
 				foreach (ColumnInfo info in columns) {
-					if (!StringHelpers.I(info.GetColumnName(), column.GetColumnName()) || info.GetIsReadonly()) continue;
-					string name = AL.tN(info.GetExtraInfo("other:internalcolumnname"), info.GetColumnName());
+					if (!StringHelpers.EqualsIgnoreCase(info.GetColumnName(), column.GetColumnName()) || info.GetIsReadonly()) continue;
+					string name = AL.DefaultIfEmpty(info.GetExtraInfo("other:internalcolumnname"), info.GetColumnName());
 					w.yq("propertyname", name);
 					w.yq("propertyvalue", column.IsValueNull() ? "" : column.EvaluateValue().GetValueAsString(""));
-					w.yq("propertytype", AL.tN(info.GetExtraInfo("other:internaldatatype"), j(info.GetDataType())));
+					w.yq("propertytype", AL.DefaultIfEmpty(info.GetExtraInfo("other:internaldatatype"), j(info.GetDataType())));
 				}
 			}
 		}
@@ -154,8 +154,8 @@ namespace ceo190K {
 		public new void R(OperationContext context) {
 			L(context);
 			string table = context.nU("tablename");
-			TableInfo info = QueryHelpers.Y(context, table, true);
-			entityTypeName = AL.tN(info.GetExtraInfo("entity"), table);
+			TableInfo info = QueryHelpers.FindTable(context, table, true);
+			entityTypeName = AL.DefaultIfEmpty(info.GetExtraInfo("entity"), table);
 			odataTableName = table;
 			navigationPropertiesAsViews = false;
 			p(context);
@@ -171,8 +171,8 @@ namespace ceo190K {
 
 		internal static OperationItem Outputs(OperationContext context) {
 			OperationItem outputs = new OperationItem();
-			AL.OW(context.qa(), outputs, true);
-			if (AL.fM(outputs.nX("scope"))) {
+			AL.CopyAttributes(context.qa(), outputs, true);
+			if (AL.IsNullOrEmpty(outputs.nX("scope"))) {
 				outputs.yc("scope", "https://graph.microsoft.com/.default offline_access");
 			}
 			return outputs;
@@ -211,7 +211,7 @@ namespace ceo190K {
 	internal class GraphDismissEventReminderProcedure : GraphJsonProcedure {
 		public override void gs() {
 			string eventId = w.nX("EventId");
-			if (AL.fM(eventId)) {
+			if (AL.IsNullOrEmpty(eventId)) {
 				throw GraphResources.K("500", "Column {0} is required", "EventId");
 			}
 			g = w.nX("url") + O + "events/" + Uri.EscapeDataString(eventId) + "/dismissReminder";
@@ -222,12 +222,12 @@ namespace ceo190K {
 	internal class GraphForwardMailProcedure : GraphJsonProcedure {
 		public override void gs() {
 			string messageId = w.nX("MessageId");
-			if (AL.fM(messageId)) {
+			if (AL.IsNullOrEmpty(messageId)) {
 				throw GraphResources.K("500", "Column {0} is required", "MessageId");
 			}
 			List<object> recipients = new List<object>();
-			foreach (string address in AL.mA(w.nX("ToRecipients"), ";")) {
-				if (!AL.fM(address.Trim())) {
+			foreach (string address in AL.Split(w.nX("ToRecipients"), ";")) {
+				if (!AL.IsNullOrEmpty(address.Trim())) {
 					recipients.Add(new Dictionary<string, object> { { "emailAddress", new Dictionary<string, object> { { "address", address.Trim() } } } });
 				}
 			}
@@ -240,12 +240,12 @@ namespace ceo190K {
 	/// <summary>ADDATTACHMENTS: adds a file (FileName with LocalFile or ContentBytes) to a message (MessageId) or an event (EventId).</summary>
 	internal class GraphAddAttachmentsProcedure : GraphJsonProcedure {
 		public override void gs() {
-			string owner = !AL.fM(w.nX("MessageId")) ? "messages/" + Uri.EscapeDataString(w.nX("MessageId")) : !AL.fM(w.nX("EventId")) ? "events/" + Uri.EscapeDataString(w.nX("EventId")) : null;
+			string owner = !AL.IsNullOrEmpty(w.nX("MessageId")) ? "messages/" + Uri.EscapeDataString(w.nX("MessageId")) : !AL.IsNullOrEmpty(w.nX("EventId")) ? "events/" + Uri.EscapeDataString(w.nX("EventId")) : null;
 			if (owner == null) {
 				throw GraphResources.K("500", "Column {0} is required", "MessageId");
 			}
-			string content = !AL.fM(w.nX("LocalFile")) ? AL.fN(AL.T(AL.A(dcy, w.nX("LocalFile")))) : w.nX("ContentBytes");
-			Dictionary<string, object> body = new Dictionary<string, object> { { "@odata.type", "#microsoft.graph.fileAttachment" }, { "name", AL.tN(w.nX("FileName"), Path.GetFileName(w.nX("LocalFile"))) }, { "contentBytes", content } };
+			string content = !AL.IsNullOrEmpty(w.nX("LocalFile")) ? AL.ToBase64(AL.ReadAllBytes(AL.FileSource(dcy, w.nX("LocalFile")))) : w.nX("ContentBytes");
+			Dictionary<string, object> body = new Dictionary<string, object> { { "@odata.type", "#microsoft.graph.fileAttachment" }, { "name", AL.DefaultIfEmpty(w.nX("FileName"), Path.GetFileName(w.nX("LocalFile"))) }, { "contentBytes", content } };
 			g = w.nX("url") + O + owner + "/attachments";
 			M = new JavaScriptSerializer().Serialize(body);
 		}
@@ -254,7 +254,7 @@ namespace ceo190K {
 	/// <summary>DOWNLOADATTACHMENTS: reads the attachments of a message or an event; with DownloadLocation each file is written there.</summary>
 	internal class GraphDownloadAttachmentsProcedure : GraphJsonProcedure {
 		public override void gs() {
-			string owner = !AL.fM(w.nX("MessageId")) ? "messages/" + Uri.EscapeDataString(w.nX("MessageId")) : !AL.fM(w.nX("EventId")) ? "events/" + Uri.EscapeDataString(w.nX("EventId")) : null;
+			string owner = !AL.IsNullOrEmpty(w.nX("MessageId")) ? "messages/" + Uri.EscapeDataString(w.nX("MessageId")) : !AL.IsNullOrEmpty(w.nX("EventId")) ? "events/" + Uri.EscapeDataString(w.nX("EventId")) : null;
 			if (owner == null) {
 				throw GraphResources.K("500", "Column {0} is required", "MessageId");
 			}
@@ -264,7 +264,7 @@ namespace ceo190K {
 
 		public override void gJ() {
 			string folder = w.nX("DownloadLocation");
-			if (!AL.fM(folder)) {
+			if (!AL.IsNullOrEmpty(folder)) {
 				Dictionary<string, object> answer = new JavaScriptSerializer().Deserialize<Dictionary<string, object>>(Q);
 				object value;
 				if (answer != null && answer.TryGetValue("value", out value) && value is object[]) {

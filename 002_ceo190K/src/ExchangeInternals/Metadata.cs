@@ -30,11 +30,11 @@ namespace ceo190K {
 			RequestParameters values = new RequestParameters();
 			if (extraInfo != null) {
 				foreach (string key in extraInfo.Keys()) {
-					values.Add(key, extraInfo.p(key));
+					values.Add(key, extraInfo.Get(key));
 				}
 			}
-			return new ColumnInfo(ordinal, null, catalog, schema, table, table, name, name, DataTypeNames.A(typeName), AL.tm(size, 0), 0, 0, typeName,
-				isGenerated, false, AL.tH(hidden, false), isNullable, isReadonly, isKey, isAutoIncrement, description, reference, values);
+			return new ColumnInfo(ordinal, null, catalog, schema, table, table, name, name, DataTypeNames.DataType(typeName), AL.ParseInt(size, 0), 0, 0, typeName,
+				isGenerated, false, AL.ParseBool(hidden, false), isNullable, isReadonly, isKey, isAutoIncrement, description, reference, values);
 		}
 
 		/// <summary>
@@ -43,7 +43,7 @@ namespace ceo190K {
 		/// </summary>
 		public static SimpleList<PseudoColumn> C(string setting, string table) {
 			SimpleList<PseudoColumn> list = new SimpleList<PseudoColumn>();
-			if (AL.fM(setting)) {
+			if (AL.IsNullOrEmpty(setting)) {
 				return list;
 			}
 			foreach (string item in setting.Split(',')) {
@@ -52,7 +52,7 @@ namespace ceo190K {
 					continue;
 				}
 				string t = item.Substring(0, eq).Trim();
-				if (t == "*" || StringHelpers.I(t, table)) {
+				if (t == "*" || StringHelpers.EqualsIgnoreCase(t, table)) {
 					list.Add(new PseudoColumn(t, item.Substring(eq + 1).Trim()));
 				}
 			}
@@ -61,7 +61,7 @@ namespace ceo190K {
 
 		/// <summary>Whether the pseudo columns name the column ('*' names all).</summary>
 		public static bool p(SimpleList<PseudoColumn> columns, string column) {
-			return columns.Exists(c => c.Column == "*" || StringHelpers.I(c.Column, column));
+			return columns.Exists(c => c.Column == "*" || StringHelpers.EqualsIgnoreCase(c.Column, column));
 		}
 	}
 
@@ -78,7 +78,7 @@ namespace ceo190K {
 
 	/// <summary>The engine's data types and the type names the metadata tables write.</summary>
 	internal static class DataTypeNames {
-		public static string tz(int dataType) {
+		public static string TypeName(int dataType) {
 			switch (dataType) {
 				case ColumnInfo.DATA_TYPE_BOOLEAN: return "boolean";
 				case ColumnInfo.DATA_TYPE_INTEGER: return "int";
@@ -91,7 +91,7 @@ namespace ceo190K {
 			}
 		}
 
-		public static int A(string typeName) {
+		public static int DataType(string typeName) {
 			switch ((typeName ?? "").ToLowerInvariant()) {
 				case "boolean": case "bool": return ColumnInfo.DATA_TYPE_BOOLEAN;
 				case "int": case "integer": return ColumnInfo.DATA_TYPE_INTEGER;
@@ -130,10 +130,10 @@ namespace ceo190K {
 	/// Items a listing of the data connection gives, which LIKE filters on their fields narrow (j
 	/// with kind 5); B counts them.
 	/// </summary>
-	internal abstract class KListing<T> {
+	internal abstract class ListingBase<T> {
 		protected readonly List<T> items;
 
-		protected KListing(IEnumerable<T> items) {
+		protected ListingBase(IEnumerable<T> items) {
 			this.items = new List<T>(items ?? new T[0]);
 		}
 
@@ -144,10 +144,10 @@ namespace ceo190K {
 			if (pattern == null) {
 				return;
 			}
-			string regex = AL.MJ(pattern);
+			string regex = AL.LikeToRegex(pattern);
 			items.RemoveAll(item => {
 				string v = Field(item, field);
-				return v == null || !LikeMatcher.H(v, regex);
+				return v == null || !LikeMatcher.IsMatch(v, regex);
 			});
 		}
 
@@ -157,7 +157,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>Tables or views of the data connection.</summary>
-	internal sealed class TableListing : KListing<TableInfo> {
+	internal sealed class TableListing : ListingBase<TableInfo> {
 		public TableListing(IEnumerable<TableInfo> items) : base(items) { }
 
 		public TableInfo j(int i) {
@@ -179,7 +179,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>Indexes of the data connection.</summary>
-	internal sealed class IndexListing : KListing<IndexInfo> {
+	internal sealed class IndexListing : ListingBase<IndexInfo> {
 		public IndexListing(IEnumerable<IndexInfo> items) : base(items) { }
 
 		public IndexInfo u(int i) {
@@ -192,7 +192,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>Stored procedures of the data connection.</summary>
-	internal sealed class ProcedureListing : KListing<SpInfo> {
+	internal sealed class ProcedureListing : ListingBase<SpInfo> {
 		public ProcedureListing(IEnumerable<SpInfo> items) : base(items) { }
 
 		public SpInfo Q(int i) {
@@ -209,8 +209,8 @@ namespace ceo190K {
 	}
 
 	/// <summary>Parameters of the data connection's stored procedures.</summary>
-	internal sealed class Oq : KListing<SpParameterInfo> {
-		public Oq(IEnumerable<SpParameterInfo> items) : base(items) { }
+	internal sealed class ProcedureParameterListing : ListingBase<SpParameterInfo> {
+		public ProcedureParameterListing(IEnumerable<SpParameterInfo> items) : base(items) { }
 
 		public SpParameterInfo x(int i) {
 			return items[i];
@@ -281,7 +281,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>The queries the connections of the process ran (sys_querystats).</summary>
-	internal static class OE {
+	internal static class QueryStatLog {
 		private static readonly List<QueryStat> queries = new List<QueryStat>();
 		private static int lastId;
 
@@ -298,7 +298,7 @@ namespace ceo190K {
 		/// <summary>The queries of a connection and with an id (null for any).</summary>
 		public static QueryStat[] r(string connectionId, string id) {
 			lock (queries) {
-				return queries.FindAll(s => (AL.fM(connectionId) || s.x == connectionId) && (AL.fM(id) || s.P == id)).ToArray();
+				return queries.FindAll(s => (AL.IsNullOrEmpty(connectionId) || s.x == connectionId) && (AL.IsNullOrEmpty(id) || s.P == id)).ToArray();
 			}
 		}
 	}
@@ -340,17 +340,17 @@ namespace ceo190K {
 		}
 	}
 
-	/// <summary>Matches text against a regular expression made from a LIKE pattern (AL.MJ), ignoring case.</summary>
+	/// <summary>Matches text against a regular expression made from a LIKE pattern (AL.LikeToRegex), ignoring case.</summary>
 	internal static class LikeMatcher {
-		public static bool H(string text, string regex) {
+		public static bool IsMatch(string text, string regex) {
 			return Regex.IsMatch(text, regex, RegexOptions.IgnoreCase | RegexOptions.Singleline);
 		}
 	}
 
 	/// <summary>The message of an error, with the messages of its causes.</summary>
 	internal static class ErrorMessages {
-		public static string Y(Exception error) {
-			string message = AL.QK(error);
+		public static string FullMessage(Exception error) {
+			string message = AL.ErrorMessage(error);
 			for (Exception inner = error.InnerException; inner != null; inner = inner.InnerException) {
 				if (!message.Contains(inner.Message)) {
 					message += " " + inner.Message;
@@ -382,7 +382,7 @@ namespace ceo190K {
 
 		/// <summary>Whether the table (or, unnamed, the query's one table) has the column.</summary>
 		public bool H(string table, string column) {
-			TableColumns columns = table == null ? null : tables.E(table.ToLower());
+			TableColumns columns = table == null ? null : tables.Get(table.ToLower());
 			if (columns == null) {
 				foreach (DictionaryEntry entry in tables) {
 					columns = (TableColumns)entry.Value;
@@ -435,7 +435,7 @@ namespace ceo190K {
 			ColumnInfo[] all = columns != null ? columns.A() : connection.GetColumns(null, null, statement.GetTableName());
 			int limit = -1;
 			if (statement.GetLimitExpr() != null && statement.GetLimitExpr().IsEvaluatable()) {
-				limit = AL.tm(statement.GetLimitExpr().Evaluate().GetValueAsString(null), -1);
+				limit = AL.ParseInt(statement.GetLimitExpr().Evaluate().GetValueAsString(null), -1);
 			}
 			this.rows = new ItemResultSet(ProcedureDataAccess.Selected(statement, all), rows.ToArray(), -1, limit);
 		}

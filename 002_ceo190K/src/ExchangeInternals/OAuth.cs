@@ -16,15 +16,15 @@ namespace ceo190K {
 	}
 
 	/// <summary>The OAuth client credentials of a connection.</summary>
-	internal static class ggK {
+	internal static class OAuthClientCredentials {
 		/// <summary>
 		/// Puts client_id and client_secret into the outputs: the connection's OAuthClientId and
 		/// OAuthClientSecret, else the given defaults; a default callback URL fills an empty one.
 		/// </summary>
 		internal static void z(IDataConnection connection, OperationItem outputs, string defaultClientId, string defaultClientSecret, string defaultCallbackUrl) {
-			outputs.yc("client_id", AL.tN(connection.GetConnectionProperty("OAuthClientId"), defaultClientId ?? ""));
-			outputs.yc("client_secret", AL.tN(connection.GetConnectionProperty("OAuthClientSecret"), defaultClientSecret ?? ""));
-			if (AL.fM(outputs.nX("callbackurl")) && !AL.fM(defaultCallbackUrl)) {
+			outputs.yc("client_id", AL.DefaultIfEmpty(connection.GetConnectionProperty("OAuthClientId"), defaultClientId ?? ""));
+			outputs.yc("client_secret", AL.DefaultIfEmpty(connection.GetConnectionProperty("OAuthClientSecret"), defaultClientSecret ?? ""));
+			if (AL.IsNullOrEmpty(outputs.nX("callbackurl")) && !AL.IsNullOrEmpty(defaultCallbackUrl)) {
 				outputs.yc("callbackurl", defaultCallbackUrl);
 			}
 		}
@@ -38,7 +38,7 @@ namespace ceo190K {
 		public void R(OperationContext context) {
 			OperationItem input = context.qa();
 			string url = input.nX("OAuthAuthorizationUrl");
-			if (AL.fM(url)) {
+			if (AL.IsNullOrEmpty(url)) {
 				throw OAuthErrors.E("GetOAuthAuthorizationURL", "The OAuthAuthorizationUrl must be specified.");
 			}
 			StringBuilder query = new StringBuilder();
@@ -54,7 +54,7 @@ namespace ceo190K {
 		}
 
 		internal static void Append(StringBuilder query, string name, string value) {
-			if (AL.fM(value)) {
+			if (AL.IsNullOrEmpty(value)) {
 				return;
 			}
 			if (query.Length > 0) {
@@ -76,12 +76,12 @@ namespace ceo190K {
 	internal class OAuthAccessTokenOperation : IOperation {
 		public void R(OperationContext context) {
 			OperationItem input = context.qa();
-			string grant = AL.tN(input.nX("granttype"), "CODE").ToUpperInvariant();
+			string grant = AL.DefaultIfEmpty(input.nX("granttype"), "CODE").ToUpperInvariant();
 			StringBuilder body = new StringBuilder();
 			switch (grant) {
 				case "REFRESH":
 					OAuthAuthorizationUrlOperation.Append(body, "grant_type", "refresh_token");
-					OAuthAuthorizationUrlOperation.Append(body, "refresh_token", AL.tN(input.nX("OAuthRefreshToken"), input.nX("AuthToken")));
+					OAuthAuthorizationUrlOperation.Append(body, "refresh_token", AL.DefaultIfEmpty(input.nX("OAuthRefreshToken"), input.nX("AuthToken")));
 					break;
 				case "CLIENT":
 					OAuthAuthorizationUrlOperation.Append(body, "grant_type", "client_credentials");

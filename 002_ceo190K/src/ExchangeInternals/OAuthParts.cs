@@ -8,25 +8,25 @@ using System.Web.Script.Serialization;
 
 namespace ceo190K {
 	/// <summary>
-	/// A JSON document as a tree (the OAuth utilities' JSON object): K reads it, W selects a path
-	/// ("/" the root, "/name" a member), B counts the selected node's members, S names one, Y is
-	/// the selected path, T its type (OBJECT, ARRAY, STRING, NUMBER, BOOLEAN, NULL), m its name and k
-	/// its value; G starts over.
+	/// A JSON document as a tree (the OAuth utilities' JSON object): Parse reads it, Select selects a path
+	/// ("/" the root, "/name" a member), MemberCount counts the selected node's members, MemberName names one,
+	/// SelectedPath is the selected path, NodeType its type (OBJECT, ARRAY, STRING, NUMBER, BOOLEAN, NULL),
+	/// NodeName its name and NodeValue its value; Reset starts over.
 	/// </summary>
-	internal class t {
+	internal class JsonTree {
 		private object root;
 		private object node;
 		private string path = "";
 
-		public void G() { root = node = null; path = ""; }
+		public void Reset() { root = node = null; path = ""; }
 		/// <summary>Whether to keep the text as it is, and a "Name=Value" setting: values are read as text either way.</summary>
 		public void M(bool value) { }
 		public void H(string setting) { }
-		public void K(string text) {
+		public void Parse(string text) {
 			root = node = new JavaScriptSerializer().DeserializeObject(text);
 			path = "";
 		}
-		public void W(string xpath) {
+		public void Select(string xpath) {
 			path = xpath == "/" ? "" : xpath.TrimEnd('/');
 			node = root;
 			foreach (string part in path.Split(new[] { '/' }, StringSplitOptions.RemoveEmptyEntries)) {
@@ -35,19 +35,19 @@ namespace ceo190K {
 				node = map != null && map.TryGetValue(part, out child) ? child : null;
 			}
 		}
-		public int B() {
+		public int MemberCount() {
 			IDictionary<string, object> map = node as IDictionary<string, object>;
 			return map == null ? 0 : map.Count;
 		}
-		public string Y() { return path; }
-		public string S(int index) {
+		public string SelectedPath() { return path; }
+		public string MemberName(int index) {
 			int i = 0;
 			foreach (string key in ((IDictionary<string, object>)node).Keys) {
 				if (i++ == index) return key;
 			}
 			return null;
 		}
-		public string T() {
+		public string NodeType() {
 			if (node == null) return "NULL";
 			if (node is IDictionary<string, object>) return "OBJECT";
 			if (node is object[]) return "ARRAY";
@@ -55,8 +55,8 @@ namespace ceo190K {
 			if (node is string) return "STRING";
 			return "NUMBER";
 		}
-		public string m() { return path.Substring(path.LastIndexOf('/') + 1); }
-		public string k() {
+		public string NodeName() { return path.Substring(path.LastIndexOf('/') + 1); }
+		public string NodeValue() {
 			if (node is string) return (string)node;
 			if (node is bool) return (bool)node ? "true" : "false";
 			if (node is IDictionary<string, object> || node is object[]) return new JavaScriptSerializer().Serialize(node);
@@ -66,7 +66,7 @@ namespace ceo190K {
 }
 
 namespace ceo190K {
-	/// <summary>An OAuth parameter: its name (W), value (Q, set with E) and whether it goes with the request (u).</summary>
+	/// <summary>An OAuth parameter: its name, value and whether it goes with the request.</summary>
 	internal class OAuthParameter {
 		private readonly string name;
 		private string value;
@@ -78,18 +78,18 @@ namespace ceo190K {
 			this.value = value;
 			this.request = request;
 		}
-		public string W() { return name; }
-		public string Q() { return value; }
-		public void E(string newValue) { value = newValue; }
-		public bool u() { return request; }
+		public string GetName() { return name; }
+		public string GetValue() { return value; }
+		public void SetValue(string newValue) { value = newValue; }
+		public bool IsRequestParameter() { return request; }
 	}
 
-	/// <summary>HMAC: j gives the key of a hash (hashed when longer than a block), K the MAC of data under it.</summary>
+	/// <summary>HMAC: PrepareKey gives the key of a hash (hashed when longer than a block), ComputeMac the MAC of data under it.</summary>
 	internal static class HmacSha1 {
-		public static byte[] j(HashAlgorithm hash, byte[] key) {
+		public static byte[] PrepareKey(HashAlgorithm hash, byte[] key) {
 			return key.Length > 64 ? hash.ComputeHash(key) : key;
 		}
-		public static byte[] K(HashAlgorithm hash, byte[] key, byte[] data) {
+		public static byte[] ComputeMac(HashAlgorithm hash, byte[] key, byte[] data) {
 			using (HMAC mac = hash is SHA256 ? (HMAC)new HMACSHA256(key) : new HMACSHA1(key)) {
 				return mac.ComputeHash(data);
 			}
@@ -113,10 +113,10 @@ namespace ceo190K {
 		/// <summary>The hash of the signature: 0, SHA-1, the one RSA-SHA1 signs with.</summary>
 		public void H(int hash) { }
 		public void T() { data = ""; signature = null; }
-		public void T(string name) { store = AL.tN(name, "MY"); }
-		public void m(string type) { storeType = AL.tN(type, "USER"); }
+		public void T(string name) { store = AL.DefaultIfEmpty(name, "MY"); }
+		public void m(string type) { storeType = AL.DefaultIfEmpty(type, "USER"); }
 		public void r(string secret) { password = secret ?? ""; }
-		public void V(string name) { subject = AL.tN(name, "*"); }
+		public void V(string name) { subject = AL.DefaultIfEmpty(name, "*"); }
 
 		public void j() {
 			X509Certificate2 certificate = Certificate();
@@ -152,21 +152,21 @@ namespace ceo190K {
 
 	internal static partial class AL {
 		/// <summary>A one-time value for a request (a GUID without dashes).</summary>
-		public static string K() { return Guid.NewGuid().ToString("N"); }
+		public static string NewNonce() { return Guid.NewGuid().ToString("N"); }
 
 		/// <summary>Percent-encodes a value (RFC 3986), with upper-case hex when asked.</summary>
-		public static string tO(string value, bool upper) {
+		public static string PercentEncode(string value, bool upper) {
 			string encoded = Uri.EscapeDataString(value ?? "");
 			return upper ? encoded : System.Text.RegularExpressions.Regex.Replace(encoded, "%[0-9A-F]{2}", m => m.Value.ToLowerInvariant());
 		}
 
 		/// <summary>A percent-encoded value read back.</summary>
-		public static string fQ(string value) { return Uri.UnescapeDataString(value ?? ""); }
+		public static string PercentDecode(string value) { return Uri.UnescapeDataString(value ?? ""); }
 
 		/// <summary>Text as UTF-8 bytes.</summary>
-		public static byte[] Qv(string value) { return Encoding.UTF8.GetBytes(value ?? ""); }
+		public static byte[] Utf8Bytes(string value) { return Encoding.UTF8.GetBytes(value ?? ""); }
 
 		/// <summary>Text as base64 (of its UTF-8 bytes).</summary>
-		public static string fP(string value) { return Convert.ToBase64String(Qv(value)); }
+		public static string Utf8Base64(string value) { return Convert.ToBase64String(Utf8Bytes(value)); }
 	}
 }

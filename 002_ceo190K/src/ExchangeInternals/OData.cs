@@ -13,7 +13,7 @@ namespace ceo190K {
 			string name = "";
 			if (column != null) {
 				name = column.GetExtraInfo("other:internalcolumnname");
-				if (AL.fM(name)) {
+				if (AL.IsNullOrEmpty(name)) {
 					name = column.GetColumnName();
 				}
 			}
@@ -22,7 +22,7 @@ namespace ceo190K {
 
 		/// <summary>Whether a column belongs to the entity itself (it names no parent entity set).</summary>
 		public static bool x(ColumnInfo column) {
-			return AL.fM(column.GetExtraInfo("other:parententityset"));
+			return AL.IsNullOrEmpty(column.GetExtraInfo("other:parententityset"));
 		}
 
 		/// <summary>Adds an item to a comma list once (seen keeps the items added; null adds always).</summary>
@@ -33,27 +33,27 @@ namespace ceo190K {
 			if (seen != null) {
 				seen.Add(item);
 			}
-			if (builder.T() > 0) {
-				builder.lq(",");
+			if (builder.Length() > 0) {
+				builder.Append(",");
 			}
-			builder.lq(item);
+			builder.Append(item);
 		}
 
 		/// <summary>The EDM type of a data type.</summary>
 		public static string j(int dataType) {
-			return EdmTypes.S(dataType);
+			return EdmTypes.FromDataType(dataType);
 		}
 	}
 
 	/// <summary>The EDM types of the engine's data types.</summary>
 	internal static class EdmTypes {
 		/// <summary>The EDM type of a SQL type name.</summary>
-		public static string p(string typeName) {
-			return S(DataTypeNames.A(typeName));
+		public static string FromTypeName(string typeName) {
+			return FromDataType(DataTypeNames.DataType(typeName));
 		}
 
 		/// <summary>The EDM type of a data type.</summary>
-		public static string S(int dataType) {
+		public static string FromDataType(int dataType) {
 			switch (dataType) {
 				case ColumnInfo.DATA_TYPE_DOUBLE: return "Edm.Double";
 				case ColumnInfo.DATA_TYPE_DECIMAL: return "Edm.Decimal";
@@ -69,7 +69,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>The data type of an EDM type (enums and other named types are strings).</summary>
-		public static int V(string edmType) {
+		public static int ToDataType(string edmType) {
 			switch (edmType ?? "") {
 				case "Edm.Double": case "Edm.Single": return ColumnInfo.DATA_TYPE_DOUBLE;
 				case "Edm.Decimal": return ColumnInfo.DATA_TYPE_DECIMAL;
@@ -85,10 +85,10 @@ namespace ceo190K {
 		}
 
 		/// <summary>The type two numeric sides share: the widest of them, else the first.</summary>
-		public static string K(string first, string second) {
+		public static string CommonType(string first, string second) {
 			string[] widest = { "Edm.Double", "Edm.Decimal", "Edm.Int64", "Edm.Int32", "Edm.Int16", "Edm.SByte", "Edm.Byte" };
 			foreach (string type in widest) {
-				if (AL.tS(first, type) || AL.tS(second, type)) {
+				if (AL.EqualsIgnoreCase(first, type) || AL.EqualsIgnoreCase(second, type)) {
 					return type;
 				}
 			}
@@ -109,36 +109,36 @@ namespace ceo190K {
 		/// </summary>
 		public static string T(string type, string value, double odataVersion, string paramPrefix, bool useUTC, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, string customDateTimeFormat, bool encodeValue, bool isKey) {
 			type = (type ?? "").ToLower();
-			if (type.IndexOf("edm.") > 0) type = StringHelpers.V(type, type.IndexOf("edm."));
+			if (type.IndexOf("edm.") > 0) type = StringHelpers.Substring(type, type.IndexOf("edm."));
 
 			if (value == null) {
 				value = "null";
-			} else if (!AL.fM(paramPrefix)) {
+			} else if (!AL.IsNullOrEmpty(paramPrefix)) {
 				value = paramPrefix + "'" + value + "'";
 			} else if (odataVersion >= 4) {
 				if (type.Equals("edm.date")) {
-					if (!AL.fM(value)) value = Date(value, useUTC).ToString(Net(dateFormat), CultureInfo.InvariantCulture);
+					if (!AL.IsNullOrEmpty(value)) value = Date(value, useUTC).ToString(Net(dateFormat), CultureInfo.InvariantCulture);
 				} else if (type.Equals("edm.datetimeoffset")) {
-					if (!AL.fM(value)) value = Date(value, useUTC).ToString(Net(dateTimeOffsetFormat), CultureInfo.InvariantCulture);
+					if (!AL.IsNullOrEmpty(value)) value = Date(value, useUTC).ToString(Net(dateTimeOffsetFormat), CultureInfo.InvariantCulture);
 				} else if (type.Equals("edm.timeofday")) {
-					if (!AL.fM(value)) value = Date(value, false).ToString("HH:mm:ss", CultureInfo.InvariantCulture);
+					if (!AL.IsNullOrEmpty(value)) value = Date(value, false).ToString("HH:mm:ss", CultureInfo.InvariantCulture);
 				} else if (type.Equals("edm.binary")) {
 					value = "binary'" + value + "'";
 				} else if (type.Equals("edm.duration")) {
 					value = "duration'" + value + "'";
 				} else if (type.EndsWith("edm.boolean")) {
-					value = AL.tH(value, false) ? "true" : "false";
+					value = AL.ParseBool(value, false) ? "true" : "false";
 				} else if (type.Equals("edm.string")) {
 					value = value.Replace("'", "''");
-					value = "'" + (encodeValue ? AL.ff(value) : value) + "'";
+					value = "'" + (encodeValue ? AL.EscapeUrl(value) : value) + "'";
 				}
 			} else {
 				if (type.Equals("edm.datetime")) {
-					if (!AL.fM(value)) value = "datetime'" + Date(value, useUTC).ToString(Net(AL.fM(customDateTimeFormat) ? dateTimeFormat : customDateTimeFormat), CultureInfo.InvariantCulture) + "'";
+					if (!AL.IsNullOrEmpty(value)) value = "datetime'" + Date(value, useUTC).ToString(Net(AL.IsNullOrEmpty(customDateTimeFormat) ? dateTimeFormat : customDateTimeFormat), CultureInfo.InvariantCulture) + "'";
 				} else if (type.Equals("edm.datetimeoffset")) {
-					if (!AL.fM(value)) value = "datetimeoffset'" + Date(value, useUTC).ToString(Net(dateTimeOffsetFormat), CultureInfo.InvariantCulture) + "'";
+					if (!AL.IsNullOrEmpty(value)) value = "datetimeoffset'" + Date(value, useUTC).ToString(Net(dateTimeOffsetFormat), CultureInfo.InvariantCulture) + "'";
 				} else if (type.Equals("edm.time")) {
-					if (!AL.fM(value)) value = "time'" + Date(value, false).ToString("HH:mm:ss", CultureInfo.InvariantCulture) + "'";
+					if (!AL.IsNullOrEmpty(value)) value = "time'" + Date(value, false).ToString("HH:mm:ss", CultureInfo.InvariantCulture) + "'";
 				} else if (type.Equals("edm.guid")) {
 					value = "guid'" + value + "'";
 				} else if (type.Equals("edm.int64")) {
@@ -150,14 +150,14 @@ namespace ceo190K {
 				} else if (type.Equals("edm.single") || type.Equals("edm.float")) {
 					value = value + "f";
 				} else if (type.Equals("edm.binary")) {
-					value = "binary'" + (encodeValue ? AL.ff(value) : value) + "'";
+					value = "binary'" + (encodeValue ? AL.EscapeUrl(value) : value) + "'";
 				} else if (type.EndsWith("edm.boolean")) {
-					value = AL.tH(value, false) ? "true" : "false";
+					value = AL.ParseBool(value, false) ? "true" : "false";
 				} else if (type.StartsWith("edm.geography")) {
-					value = "geography'" + (encodeValue ? AL.ff(value) : value) + "'";
+					value = "geography'" + (encodeValue ? AL.EscapeUrl(value) : value) + "'";
 				} else if (type.Equals("edm.string")) {
 					value = value.Replace("'", "''");
-					value = "'" + (encodeValue ? AL.ff(value) : value) + "'";
+					value = "'" + (encodeValue ? AL.EscapeUrl(value) : value) + "'";
 				}
 			}
 			return value;
@@ -176,12 +176,12 @@ namespace ceo190K {
 			string ns = odataVersion < 4 ? "http://schemas.microsoft.com/ado/2007/08/dataservices" : "http://docs.oasis-open.org/odata/ns";
 			TextBuilder props = new TextBuilder();
 			foreach (ODataColumn property in Ordered(properties, requestType)) {
-				props.lq(Xml(property, indent + "      ", odataVersion, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
+				props.Append(Xml(property, indent + "      ", odataVersion, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
 			}
 			return indent + "<entry xmlns:d=\"" + ns + (odataVersion >= 4 ? "/data" : "") + "\" xmlns:m=\"" + ns + "/metadata\"  xmlns=\"http://www.w3.org/2005/Atom\">\r\n"
-				+ (AL.fM(entry) ? "" : indent + "  <id>" + entry + "</id>\r\n")
-				+ (AL.fM(entityType) ? "" : indent + "  <category scheme=\"" + ns + "/scheme\" term=\"" + System.Security.SecurityElement.Escape(schemaNamespace + "." + entityType) + "\" />\r\n")
-				+ (AL.fM(editLink) ? "" : editLink + "\r\n")
+				+ (AL.IsNullOrEmpty(entry) ? "" : indent + "  <id>" + entry + "</id>\r\n")
+				+ (AL.IsNullOrEmpty(entityType) ? "" : indent + "  <category scheme=\"" + ns + "/scheme\" term=\"" + System.Security.SecurityElement.Escape(schemaNamespace + "." + entityType) + "\" />\r\n")
+				+ (AL.IsNullOrEmpty(editLink) ? "" : editLink + "\r\n")
 				+ indent + "  <content type=\"application/xml\">\r\n" + indent + "    <m:properties>\r\n" + props + indent + "    </m:properties>\r\n" + indent + "  </content>\r\n" + indent + "</entry>";
 		}
 
@@ -191,23 +191,23 @@ namespace ceo190K {
 		/// </summary>
 		public static string Y(string entry, string metadata, string indent, string schemaNamespace, string entityType, TypedHashtable<string, ODataColumn> properties, double odataVersion, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, bool excludeType, string customDateFormat, string requestType) {
 			TextBuilder props = new TextBuilder();
-			if (!excludeType && !AL.fM(entityType) && odataVersion >= 3) {
-				props.lq(indent + (odataVersion >= 4 ? "  \"@odata.type\": " + Quote("#" + schemaNamespace + "." + entityType) : "  \"odata.type\": " + Quote(schemaNamespace + "." + entityType)));
+			if (!excludeType && !AL.IsNullOrEmpty(entityType) && odataVersion >= 3) {
+				props.Append(indent + (odataVersion >= 4 ? "  \"@odata.type\": " + Quote("#" + schemaNamespace + "." + entityType) : "  \"odata.type\": " + Quote(schemaNamespace + "." + entityType)));
 			}
-			if (!AL.fM(entry)) {
-				props.lq((props.T() > 0 ? "," : "") + "\r\n" + indent + "  \"@odata.id\": " + Quote(entry));
+			if (!AL.IsNullOrEmpty(entry)) {
+				props.Append((props.Length() > 0 ? "," : "") + "\r\n" + indent + "  \"@odata.id\": " + Quote(entry));
 			}
 			foreach (ODataColumn property in Ordered(properties, requestType)) {
-				props.lq((props.T() > 0 ? "," : "") + "\r\n").lq(Json(property, indent + "  ", odataVersion, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
+				props.Append((props.Length() > 0 ? "," : "") + "\r\n").Append(Json(property, indent + "  ", odataVersion, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
 			}
-			return "{\r\n" + props + (!AL.fM(metadata) && props.T() > 0 ? ",\r\n" : "") + (metadata ?? "") + "\r\n" + indent + "}";
+			return "{\r\n" + props + (!AL.IsNullOrEmpty(metadata) && props.Length() > 0 ? ",\r\n" : "") + (metadata ?? "") + "\r\n" + indent + "}";
 		}
 
 		private static List<ODataColumn> Ordered(TypedHashtable<string, ODataColumn> properties, string requestType) {
 			List<ODataColumn> list = new List<ODataColumn>();
 			foreach (object key in properties.Keys) {
-				ODataColumn property = properties.E((string)key);
-				if (!(AL.tS(requestType, "update") && property.IsKey)) {
+				ODataColumn property = properties.Get((string)key);
+				if (!(AL.EqualsIgnoreCase(requestType, "update") && property.IsKey)) {
 					list.Add(property);
 				}
 			}
@@ -227,7 +227,7 @@ namespace ceo190K {
 		}
 
 		private static string DateText(string value, string type, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, string customDateFormat) {
-			string pattern = type == "Edm.Date" ? dateFormat : type == "Edm.DateTimeOffset" ? dateTimeOffsetFormat : type == "Edm.DateTime" ? (AL.fM(customDateFormat) ? dateTimeFormat : customDateFormat) : "HH:mm:ss";
+			string pattern = type == "Edm.Date" ? dateFormat : type == "Edm.DateTimeOffset" ? dateTimeOffsetFormat : type == "Edm.DateTime" ? (AL.IsNullOrEmpty(customDateFormat) ? dateTimeFormat : customDateFormat) : "HH:mm:ss";
 			return Date(value, false).ToString(Net(pattern), CultureInfo.InvariantCulture);
 		}
 
@@ -236,16 +236,16 @@ namespace ceo190K {
 			if (property.T != null && property.T.Count > 0) {
 				TextBuilder children = new TextBuilder();
 				foreach (object key in property.T.Keys) {
-					children.lq(children.T() > 0 ? ",\r\n" : "").lq(Json(property.T.E((string)key), indent + "  ", version, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
+					children.Append(children.Length() > 0 ? ",\r\n" : "").Append(Json(property.T.Get((string)key), indent + "  ", version, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
 				}
 				return name + "{\r\n" + children + "\r\n" + indent + "}";
 			}
 			string type = property.h ?? "";
 			string value = property.k;
 			if (property.dgj || type.StartsWith("#Collection(") || type.StartsWith("Collection(")) {
-				return name + (AL.fM(value) ? "null" : value);
+				return name + (AL.IsNullOrEmpty(value) ? "null" : value);
 			}
-			if (AL.fM(value)) {
+			if (AL.IsNullOrEmpty(value)) {
 				return name + "null";
 			}
 			if (type == "Edm.Boolean") {
@@ -265,12 +265,12 @@ namespace ceo190K {
 			if (property.T != null && property.T.Count > 0) {
 				TextBuilder children = new TextBuilder();
 				foreach (object key in property.T.Keys) {
-					children.lq(Xml(property.T.E((string)key), indent + "  ", version, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
+					children.Append(Xml(property.T.Get((string)key), indent + "  ", version, dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat));
 				}
 				return indent + "<d:" + property.f + " m:type=\"" + (version >= 4 ? "#" : "") + type + "\">\r\n" + children + indent + "</d:" + property.f + ">\r\n";
 			}
 			string value = property.k;
-			if (AL.fM(value)) {
+			if (AL.IsNullOrEmpty(value)) {
 				return indent + "<d:" + property.f + " m:null=\"true\"/>\r\n";
 			}
 			if (type == "Edm.Boolean") {
@@ -288,7 +288,7 @@ namespace ceo190K {
 
 		/// <summary>A date pattern of the settings (Java style) as .NET reads it.</summary>
 		private static string Net(string pattern) {
-			return AL.fM(pattern) ? "yyyy-MM-dd'T'HH:mm:ss" : pattern.Replace("XXX", "zzz");
+			return AL.IsNullOrEmpty(pattern) ? "yyyy-MM-dd'T'HH:mm:ss" : pattern.Replace("XXX", "zzz");
 		}
 	}
 }

@@ -10,12 +10,12 @@ namespace ceo190K {
 		}
 
 		/// <summary>A table (or view) by name; unknown: null, or with strict an error.</summary>
-		public static TableInfo p(IDataConnection connection, string catalog, string schema, string table, bool strict, bool includeHidden) {
+		public static TableInfo FindTable(IDataConnection connection, string catalog, string schema, string table, bool strict, bool includeHidden) {
 			foreach (TableInfo info in connection.GetTables(catalog, schema, null)) {
-				if (StringHelpers.I(info.GetTableName(), table)) return info;
+				if (StringHelpers.EqualsIgnoreCase(info.GetTableName(), table)) return info;
 			}
 			foreach (TableInfo info in connection.GetViews(catalog, schema, null)) {
-				if (StringHelpers.I(info.GetTableName(), table)) return info;
+				if (StringHelpers.EqualsIgnoreCase(info.GetTableName(), table)) return info;
 			}
 			if (strict) {
 				throw ODataResources.CreateError("ODataQuery", "Unable to find the table {0}.", table);
@@ -23,34 +23,34 @@ namespace ceo190K {
 			return null;
 		}
 
-		public static TableInfo Y(OperationContext context, string table, bool strict) {
+		public static TableInfo FindTable(OperationContext context, string table, bool strict) {
 			ExchangeDataConnection connection = Connection(context);
-			return p(connection, connection.GetCatalogName(), connection.GetSchemaName(), table, strict, false);
+			return FindTable(connection, connection.GetCatalogName(), connection.GetSchemaName(), table, strict, false);
 		}
 
 		/// <summary>The columns of a table.</summary>
-		public static ColumnInfo[] j(IDataConnection connection, string table) {
+		public static ColumnInfo[] GetColumns(IDataConnection connection, string table) {
 			return connection.GetColumns(null, null, table);
 		}
 
-		public static TableColumns p(IDataConnection connection, string table) {
-			return new TableColumns(j(connection, table));
+		public static TableColumns GetTableColumns(IDataConnection connection, string table) {
+			return new TableColumns(GetColumns(connection, table));
 		}
 
-		public static TableColumns u(IDataConnection connection, string catalog, string schema, string table) {
+		public static TableColumns GetTableColumns(IDataConnection connection, string catalog, string schema, string table) {
 			return new TableColumns(connection.GetColumns(catalog, schema, table));
 		}
 
-		public static ColumnInfo[] X(OperationContext context, string catalog, string schema, string table) {
+		public static ColumnInfo[] GetColumns(OperationContext context, string catalog, string schema, string table) {
 			return Connection(context).GetColumns(catalog, schema, table);
 		}
 
-		public static TableColumns J(OperationContext context, string catalog, string schema, string table) {
-			return new TableColumns(X(context, catalog, schema, table));
+		public static TableColumns GetTableColumns(OperationContext context, string catalog, string schema, string table) {
+			return new TableColumns(GetColumns(context, catalog, schema, table));
 		}
 
 		/// <summary>The value the criteria gives a column (column = value), or null.</summary>
-		public static string Tv(SqlConditionNode criteria, string column) {
+		public static string ColumnValue(SqlConditionNode criteria, string column) {
 			if (criteria == null) return null;
 			foreach (SqlExpression value in u(criteria, column)) {
 				if (value != null && value.IsEvaluatable()) {
@@ -61,7 +61,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>The values the criteria gives a column (= or IN).</summary>
-		public static void D(SqlConditionNode criteria, SimpleList<string> values, string column) {
+		public static void ColumnValues(SqlConditionNode criteria, SimpleList<string> values, string column) {
 			foreach (SqlExpression value in u(criteria, column)) {
 				if (value != null && value.IsEvaluatable()) {
 					values.Add(value.Evaluate().GetValueAsString(null));
@@ -70,15 +70,15 @@ namespace ceo190K {
 		}
 
 		/// <summary>Gives a row's aggregate values the aliases the select list gives them (COUNT(*) AS n).</summary>
-		public static void TG(OperationItem row, SqlCollection<SqlColumn> columns) {
+		public static void ApplyAggregateAliases(OperationItem row, SqlCollection<SqlColumn> columns) {
 			OrderedNameMap places = row.nc();
 			if (places == null || columns == null) return;
 			foreach (SqlColumn column in columns) {
 				if (!(column is SqlFormulaColumn)) continue;
 				string name = column.GetColumnName();
 				string alias = column.GetAlias();
-				if (!AL.fM(alias) && places.ContainsKey(name) && !places.ContainsKey(alias)) {
-					places.j(alias, places.p(name));
+				if (!AL.IsNullOrEmpty(alias) && places.ContainsKey(name) && !places.ContainsKey(alias)) {
+					places.Put(alias, places.Get(name));
 				}
 			}
 		}
@@ -107,11 +107,11 @@ namespace ceo190K {
 			size[0] = 1000;
 			int bar = next.IndexOf('|');
 			if (bar > 0) {
-				size[0] = AL.tm(next.Substring(0, bar), 1000);
+				size[0] = AL.ParseInt(next.Substring(0, bar), 1000);
 				next = next.Substring(bar + 1);
 			}
 			int eq = next.IndexOf('=');
-			return AL.tm(eq >= 0 ? next.Substring(eq + 1) : next, 0);
+			return AL.ParseInt(eq >= 0 ? next.Substring(eq + 1) : next, 0);
 		}
 	}
 
@@ -126,7 +126,7 @@ namespace ceo190K {
 		public void R(OperationContext context) {
 			this.C = new ODataService(context);
 			this.H(context);
-			this.C.m(context.nU("url"), AL.tN(context.nU("urltype"), "direct"), context.nU("method"));
+			this.C.m(context.nU("url"), AL.DefaultIfEmpty(context.nU("urltype"), "direct"), context.nU("method"));
 		}
 
 		public string c() {
@@ -145,7 +145,7 @@ namespace ceo190K {
 			SqlCollection<SqlColumn> found = new SqlCollection<SqlColumn>();
 			if (statement.GetColumns() != null) {
 				foreach (SqlColumn column in statement.GetColumns()) {
-					if (StringHelpers.I(column.GetColumnName(), name) || (!AL.fM(alias) && StringHelpers.I(column.GetColumnName(), alias))) {
+					if (StringHelpers.EqualsIgnoreCase(column.GetColumnName(), name) || (!AL.IsNullOrEmpty(alias) && StringHelpers.EqualsIgnoreCase(column.GetColumnName(), alias))) {
 						found.Add(column);
 					}
 				}
@@ -163,7 +163,7 @@ namespace ceo190K {
 	internal static partial class GraphHelpers {
 		public static ColumnInfo E(IDataConnection connection, string table) {
 			foreach (ColumnInfo column in connection.GetColumns(null, null, table)) {
-				if (!AL.fM(column.GetExtraInfo("References"))) {
+				if (!AL.IsNullOrEmpty(column.GetExtraInfo("References"))) {
 					return column;
 				}
 			}
@@ -171,12 +171,12 @@ namespace ceo190K {
 		}
 
 		public static void I(OperationItem input) {
-			if (!AL.fM(input.nX("oauthaccesstoken"))) {
+			if (!AL.IsNullOrEmpty(input.nX("oauthaccesstoken"))) {
 				return;
 			}
-			if (!AL.fM(input.nX("OAuthRefreshToken")) && !AL.fM(input.nX("OAuthAccessTokenUrl"))) {
+			if (!AL.IsNullOrEmpty(input.nX("OAuthRefreshToken")) && !AL.IsNullOrEmpty(input.nX("OAuthAccessTokenUrl"))) {
 				OperationItem grant = new OperationItem();
-				AL.OW(input, grant, true);
+				AL.CopyAttributes(input, grant, true);
 				grant.yc("granttype", "REFRESH");
 				grant.yc("client_id", input.nX("OAuthClientId"));
 				grant.yc("client_secret", input.nX("OAuthClientSecret"));
@@ -192,7 +192,7 @@ namespace ceo190K {
 
 	internal static class GraphSignIn {
 		public static bool r(IDataConnection connection) {
-			return AL.tS(connection.GetConnectionProperty("OAuthGrantType"), "CLIENT") || AL.tS(connection.GetConnectionProperty("AuthScheme"), "AzureServicePrincipal");
+			return AL.EqualsIgnoreCase(connection.GetConnectionProperty("OAuthGrantType"), "CLIENT") || AL.EqualsIgnoreCase(connection.GetConnectionProperty("AuthScheme"), "AzureServicePrincipal");
 		}
 	}
 
@@ -210,12 +210,12 @@ namespace ceo190K {
 
 	internal static partial class AL {
 		/// <summary>A file an operation names, as a source of bytes.</summary>
-		public static IByteSource A(OperationContext context, string path) {
+		public static IByteSource FileSource(OperationContext context, string path) {
 			return new FileByteSource(path);
 		}
 
 		/// <summary>All the bytes of a source.</summary>
-		public static byte[] T(IByteSource source) {
+		public static byte[] ReadAllBytes(IByteSource source) {
 			using (Stream stream = source.Open())
 			using (MemoryStream copy = new MemoryStream()) {
 				stream.CopyTo(copy);
@@ -224,7 +224,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>Bytes as base64.</summary>
-		public static string fN(byte[] bytes) {
+		public static string ToBase64(byte[] bytes) {
 			return System.Convert.ToBase64String(bytes);
 		}
 	}

@@ -75,12 +75,12 @@ namespace ceo190K {
 	}
 
 	/// <summary>The end of a level of the response; level 1 ends a record.</summary>
-	internal interface j {
+	internal interface IResponseLevelEnd {
 		void q(int index);
 	}
 
 	/// <summary>Takes decoded characters (from CharsetDecoder).</summary>
-	internal interface bL {
+	internal interface ICharSink {
 		void s(char[] buffer, int start, int length);
 	}
 
@@ -101,15 +101,15 @@ namespace ceo190K {
 		void te(char[] buffer, int offset, int count);
 	}
 
-	/// <summary>Decodes bytes of a charset into characters and hands them on (m), keeping a split character for the next chunk.</summary>
+	/// <summary>Decodes bytes of a charset into characters and hands them on (Decode), keeping a split character for the next chunk.</summary>
 	internal class CharsetDecoder {
 		private readonly Decoder decoder;
-		private readonly bL sink;
+		private readonly ICharSink sink;
 
-		public CharsetDecoder(string charset, bL sink) {
+		public CharsetDecoder(string charset, ICharSink sink) {
 			Encoding encoding;
 			try {
-				encoding = Encoding.GetEncoding(AL.fM(charset) ? "utf-8" : charset.Trim('"'));
+				encoding = Encoding.GetEncoding(AL.IsNullOrEmpty(charset) ? "utf-8" : charset.Trim('"'));
 			} catch (ArgumentException) {
 				encoding = Encoding.UTF8;
 			}
@@ -117,7 +117,7 @@ namespace ceo190K {
 			this.sink = sink;
 		}
 
-		public void m(byte[] buffer, int offset, int count) {
+		public void Decode(byte[] buffer, int offset, int count) {
 			char[] chars = new char[decoder.GetCharCount(buffer, offset, count)];
 			int length = decoder.GetChars(buffer, offset, count, chars, 0);
 			if (length > 0) {
@@ -137,9 +137,9 @@ namespace ceo190K {
 			HttpRequestSettings request = new HttpRequestSettings(context.qa());
 			request.lM(url);
 			request.Method(method);
-			request.xi(AL.tN(contentType, "application/json"));
+			request.xi(AL.DefaultIfEmpty(contentType, "application/json"));
 			request.u("application/json");
-			if (!AL.fM(context.nU("cookies"))) {
+			if (!AL.IsNullOrEmpty(context.nU("cookies"))) {
 				request.A("Cookie", context.nU("cookies").Replace("\r\n", "; "));
 			}
 			T = new HttpExchange(request);

@@ -24,11 +24,11 @@ namespace ceo190K {
 			w.yh("allowresourceurl", allowResourceUrl.ToString());
 			useSimpleNames = ddd.eP("UseSimpleNames", false);
 			entityBaseUrl = w.nX("url");
-			if (!AL.fM(entityBaseUrl) && !entityBaseUrl.EndsWith("/")) {
+			if (!AL.IsNullOrEmpty(entityBaseUrl) && !entityBaseUrl.EndsWith("/")) {
 				entityBaseUrl += "/";
 			}
 			w.yh("addHeadersToOutput", "true");
-			if (ddl && AL.fM(ddd.GetConnectionProperty("_sapcsrftoken"))) {
+			if (ddl && AL.IsNullOrEmpty(ddd.GetConnectionProperty("_sapcsrftoken"))) {
 				w.yq("header:name", "X-CSRF-Token");
 				w.yq("header:value", "Fetch");
 			}
@@ -41,23 +41,23 @@ namespace ceo190K {
 
 		public virtual void Ut(OperationItem row) {
 			string dataFormat = ddd.GetConnectionProperty("DataFormat");
-			if (AL.fM(contentType) && !AL.fM(row.nX("contenttype")) && (AL.fM(dataFormat) || AL.tS(dataFormat, "AUTO"))) {
+			if (AL.IsNullOrEmpty(contentType) && !AL.IsNullOrEmpty(row.nX("contenttype")) && (AL.IsNullOrEmpty(dataFormat) || AL.EqualsIgnoreCase(dataFormat, "AUTO"))) {
 				contentType = row.nX("contenttype");
 			}
 			string kind = row.nX("kind");
 			string name = row.nX("name");
-			string title = AL.tN(row.nX("title"), name);
-			if (!seenNames.Contains(title) && !AL.fM(kind) && (kind.Equals("EntitySet") || kind.Equals("Singleton"))) {
-				dcy.Ul("TableName", bL(useSimpleNames ? AL.fi(title) : title));
+			string title = AL.DefaultIfEmpty(row.nX("title"), name);
+			if (!seenNames.Contains(title) && !AL.IsNullOrEmpty(kind) && (kind.Equals("EntitySet") || kind.Equals("Singleton"))) {
+				dcy.Ul("TableName", bL(useSimpleNames ? AL.LastNamePart(title) : title));
 				dcy.Ul("other:TableRealName", name);
 				string href = row.nX("href");
-				if (AL.fM(href)) {
-					href = entityBaseUrl + AL.ff(name);
+				if (AL.IsNullOrEmpty(href)) {
+					href = entityBaseUrl + AL.EscapeUrl(name);
 				}
 				dcy.Ul("other:TableHref", href);
 				dcy.Ul("other:TableKind", kind);
 				dcy.Ul("other:ContentType", contentType);
-				if (allowResourceUrl && !AL.fM(row.nX("href")) && AL.tN(ddd.GetConnectionProperty("Url"), "").Contains(row.nX("href"))) {
+				if (allowResourceUrl && !AL.IsNullOrEmpty(row.nX("href")) && AL.DefaultIfEmpty(ddd.GetConnectionProperty("Url"), "").Contains(row.nX("href"))) {
 					dcy.Ul("other:IsResourceURL", "true");
 					dcy.Ul("Description", "The ResourceUrl table.");
 				} else {
@@ -66,10 +66,10 @@ namespace ceo190K {
 				seenNames.Add(name);
 				dcy.qP();
 			}
-			if (!AL.fM(row.nX("_odataserviceurl"))) {
+			if (!AL.IsNullOrEmpty(row.nX("_odataserviceurl"))) {
 				ddd.SetConnectionProperty("_odataserviceurl", row.nX("_odataserviceurl"));
 			}
-			if (!AL.fM(row.nX("_odatatablefeeddata"))) {
+			if (!AL.IsNullOrEmpty(row.nX("_odatatablefeeddata"))) {
 				ddd.SetConnectionProperty("_odatatablefeeddata", row.nX("_odatatablefeeddata"));
 			}
 			S(ddl, ddd, row);
@@ -84,7 +84,7 @@ namespace ceo190K {
 	/// <summary>The query slicer of the EWS schema: a Folders query with several ParentFolderId values runs once per value.</summary>
 	internal class EwsQuerySlicer : QuerySlicerBase {
 		public override void gk() {
-			m.tk("folders", new string[] { "ParentFolderId" });
+			m.Put("folders", new string[] { "ParentFolderId" });
 		}
 	}
 
@@ -101,7 +101,7 @@ namespace ceo190K {
 		protected internal virtual string yq() { return ""; }
 
 		protected internal void j(string schema, DbOptionBuilder options) {
-			schemas.tk(schema.ToLower(), options);
+			schemas.Put(schema.ToLower(), options);
 		}
 
 		public IDataConnection GetConnection() { return connection; }
@@ -111,7 +111,7 @@ namespace ceo190K {
 			connection = target;
 			schemas.Clear();
 			Initialize();
-			DbOptionBuilder options = schemas.E(AL.tN(yq(), "").ToLower());
+			DbOptionBuilder options = schemas.Get(AL.DefaultIfEmpty(yq(), "").ToLower());
 			return options == null ? null : options.Build();
 		}
 	}

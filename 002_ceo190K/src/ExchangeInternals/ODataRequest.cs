@@ -34,20 +34,20 @@ namespace ceo190K {
 		protected internal void L(OperationContext context) {
 			dcy = context;
 			w = new OperationItem();
-			AL.OW(context.qa(), w, false);
-			AL.Oh(w, ODataErrorPaths.r, ODataErrorPaths.g);
+			AL.CopyAttributes(context.qa(), w, false);
+			AL.SetErrorPaths(w, ODataErrorPaths.r, ODataErrorPaths.g);
 			ddd = (ExchangeDataConnection)context.nn("connection");
-			if (!AL.fM(ddd.GetConnectionProperty("DateTimeFormat"))) dateTimeFormat = ddd.GetConnectionProperty("DateTimeFormat");
-			if (!AL.fM(ddd.GetConnectionProperty("DateFormat"))) dateFormat = ddd.GetConnectionProperty("DateFormat");
-			if (!AL.fM(ddd.GetConnectionProperty("DateTimeOffsetFormat"))) dateTimeOffsetFormat = ddd.GetConnectionProperty("DateTimeOffsetFormat");
-			if (!AL.fM(ddd.GetConnectionProperty("ServerTimeZone"))) {
+			if (!AL.IsNullOrEmpty(ddd.GetConnectionProperty("DateTimeFormat"))) dateTimeFormat = ddd.GetConnectionProperty("DateTimeFormat");
+			if (!AL.IsNullOrEmpty(ddd.GetConnectionProperty("DateFormat"))) dateFormat = ddd.GetConnectionProperty("DateFormat");
+			if (!AL.IsNullOrEmpty(ddd.GetConnectionProperty("DateTimeOffsetFormat"))) dateTimeOffsetFormat = ddd.GetConnectionProperty("DateTimeOffsetFormat");
+			if (!AL.IsNullOrEmpty(ddd.GetConnectionProperty("ServerTimeZone"))) {
 				ddg = ddd.GetConnectionProperty("ServerTimeZone");
 				w.yh("convertToTimezone", ddg);
 			}
 			w.yh("datetimeoffsetformat", dateTimeOffsetFormat);
 			w.yh("datetimeformat", dateTimeFormat);
 			w.yh("dateformat", dateFormat);
-			if (AL.fM(X)) {
+			if (AL.IsNullOrEmpty(X)) {
 				X = ddd.GetConnectionProperty("Url") ?? "";
 				if (X.Length > 0 && !X.EndsWith("/")) {
 					X += "/";
@@ -65,18 +65,18 @@ namespace ceo190K {
 
 		/// <summary>The OData version: the connection's ODataVersion (unless AUTO), else the one detected, else what the service's metadata said, else 3.0.</summary>
 		protected internal string GetODataVersion() {
-			if (!AL.fM(dde)) return dde;
+			if (!AL.IsNullOrEmpty(dde)) return dde;
 			string version = ddd.GetConnectionProperty("ODataVersion");
-			if (!AL.fM(version) && !version.ToUpper().Equals("AUTO")) return version;
+			if (!AL.IsNullOrEmpty(version) && !version.ToUpper().Equals("AUTO")) return version;
 			version = ddd.GetConnectionProperty("_DetectedODataVersion");
-			if (!AL.fM(version)) return version;
-			string source = AL.tN(ddd.GetConnectionProperty("HTTPTestFile"), ddd.GetConnectionProperty("Url"));
+			if (!AL.IsNullOrEmpty(version)) return version;
+			string source = AL.DefaultIfEmpty(ddd.GetConnectionProperty("HTTPTestFile"), ddd.GetConnectionProperty("Url"));
 			version = ODataMetadataParser.r(source);
-			return AL.fM(version) || version == "-1.0" ? "3.0" : version;
+			return AL.IsNullOrEmpty(version) || version == "-1.0" ? "3.0" : version;
 		}
 
 		protected internal double W() {
-			return AL.T(GetODataVersion(), 3, CultureInfo.InvariantCulture);
+			return AL.ParseDouble(GetODataVersion(), 3, CultureInfo.InvariantCulture);
 		}
 
 		protected internal void S(OperationItem state) {
@@ -85,8 +85,8 @@ namespace ceo190K {
 
 		/// <summary>The format of the table (other:ContentType), when it names one.</summary>
 		protected internal void T(OperationItem state, TableInfo table) {
-			string format = AL.tN(ddd.GetConnectionProperty("Format"), table == null ? "" : table.GetExtraInfo("other:ContentType"));
-			if (!AL.fM(format)) {
+			string format = AL.DefaultIfEmpty(ddd.GetConnectionProperty("Format"), table == null ? "" : table.GetExtraInfo("other:ContentType"));
+			if (!AL.IsNullOrEmpty(format)) {
 				state.yh("format", format);
 			}
 		}
@@ -104,27 +104,27 @@ namespace ceo190K {
 			List<string[]> keys = new List<string[]>();
 			if (columns != null) {
 				foreach (object key in columns.Keys) {
-					ODataColumn column = columns.E((string)key);
+					ODataColumn column = columns.Get((string)key);
 					if (!column.IsKey) continue;
-					string name = AL.tN(column.f, column.A);
-					string literal = row == null ? value : AL.tN(row.nX(column.f), row.nX(column.A));
-					keys.Add(new string[] { name, AL.tN(column.h, Q(column.dgd)), literal });
+					string name = AL.DefaultIfEmpty(column.f, column.A);
+					string literal = row == null ? value : AL.DefaultIfEmpty(row.nX(column.f), row.nX(column.A));
+					keys.Add(new string[] { name, AL.DefaultIfEmpty(column.h, Q(column.dgd)), literal });
 				}
 			} else if (row != null) {
-				foreach (ColumnInfo column in QueryHelpers.X(dcy, table.GetCatalogName(), table.GetSchemaName(), table.GetTableName())) {
-					if (!AL.tH(column.GetExtraInfo("other:internalkey"), false)) continue;
-					string name = AL.tN(column.GetExtraInfo("other:internalcolumnname"), column.GetColumnName());
-					keys.Add(new string[] { name, AL.tN(column.GetExtraInfo("other:internaldatatype"), j(column.GetDataType())), row.nX(name) });
+				foreach (ColumnInfo column in QueryHelpers.GetColumns(dcy, table.GetCatalogName(), table.GetSchemaName(), table.GetTableName())) {
+					if (!AL.ParseBool(column.GetExtraInfo("other:internalkey"), false)) continue;
+					string name = AL.DefaultIfEmpty(column.GetExtraInfo("other:internalcolumnname"), column.GetColumnName());
+					keys.Add(new string[] { name, AL.DefaultIfEmpty(column.GetExtraInfo("other:internaldatatype"), j(column.GetDataType())), row.nX(name) });
 				}
 			}
 			foreach (string[] key in keys) {
-				if (key[0].StartsWith("EvdeFen.") || AL.fM(key[2])) continue;
+				if (key[0].StartsWith("EvdeFen.") || AL.IsNullOrEmpty(key[2])) continue;
 				string literal = ODataLiterals.H(key[1], key[2], version, "", false, dateFormat, dateTimeFormat, dateTimeOffsetFormat, ddg, true);
-				builder.lq(builder.T() == 0 ? href + "(" : ",");
-				builder.lq(keys.Count > 1 ? AL.ff(key[0]) + "=" + literal : literal);
+				builder.Append(builder.Length() == 0 ? href + "(" : ",");
+				builder.Append(keys.Count > 1 ? AL.EscapeUrl(key[0]) + "=" + literal : literal);
 			}
-			if (builder.T() > 0) {
-				builder.lq(")");
+			if (builder.Length() > 0) {
+				builder.Append(")");
 			}
 			return builder.ToString();
 		}
@@ -149,23 +149,23 @@ namespace ceo190K {
 			if (remap && places != null) {
 				foreach (object entry in aliases.Keys) {
 					string key = (string)entry;
-					string alias = aliases.E(key);
+					string alias = aliases.Get(key);
 					if (places.ContainsKey(alias)) continue;
 					foreach (string prefix in new string[] { "content_properties_", "properties_", "d_results_", "value_", "" }) {
 						if (places.ContainsKey(prefix + key)) {
-							places.j(alias, places.p(prefix + key));
+							places.Put(alias, places.Get(prefix + key));
 							break;
 						}
 					}
 				}
-				string root = AL.fM(rootName) ? null : rootName.ToLower();
+				string root = AL.IsNullOrEmpty(rootName) ? null : rootName.ToLower();
 				foreach (string name in places.Keys()) {
 					string[] prefixes = root != null
 						? new string[] { root + "_results_", root + "_", "link_inline_feed_entry_content_properties_", "link_inline_entry_content_properties_", "link_inline_feed_entry_properties_", "link_inline_entry_properties_" }
 						: new string[] { "d_results_", "d_", "content_properties_", "properties_" };
 					foreach (string prefix in prefixes) {
 						if (name.StartsWith(prefix, StringComparison.OrdinalIgnoreCase) && !places.ContainsKey(name.Substring(prefix.Length))) {
-							places.j(name.Substring(prefix.Length), places.p(name));
+							places.Put(name.Substring(prefix.Length), places.Get(name));
 							break;
 						}
 					}
@@ -173,17 +173,17 @@ namespace ceo190K {
 			}
 			foreach (string name in dateTimeColumns) {
 				string text = output.nX(name);
-				if (!AL.fM(text) && places != null && places.ContainsKey(name)) {
+				if (!AL.IsNullOrEmpty(text) && places != null && places.ContainsKey(name)) {
 					DateTime date = DateTime.Parse(text, CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal | DateTimeStyles.AssumeUniversal);
 					TimeZoneInfo zone = TimeZoneInfo.FindSystemTimeZoneById(ddg);
-					((ObjectList)output.nt())[Convert.ToInt32(places.p(name))] = TimeZoneInfo.ConvertTimeFromUtc(date, zone).ToString("yyyy-MM-dd'T'HH:mm:ss", CultureInfo.InvariantCulture);
+					((ObjectList)output.nt())[Convert.ToInt32(places.Get(name))] = TimeZoneInfo.ConvertTimeFromUtc(date, zone).ToString("yyyy-MM-dd'T'HH:mm:ss", CultureInfo.InvariantCulture);
 				}
 			}
 			if (!(count >= maxRows && maxRows > 0)) {
 				foreach (object key in extras.Keys) {
-					dcy.Ul((string)key, extras.E((string)key));
+					dcy.Ul((string)key, extras.Get((string)key));
 				}
-				if (!AL.fM(nextLink) && hasMore) {
+				if (!AL.IsNullOrEmpty(nextLink) && hasMore) {
 					dcy.Ul("rows@next", count + "|" + nextLink);
 				}
 			}
@@ -194,38 +194,38 @@ namespace ceo190K {
 		public virtual TypedHashtable<string, string> o(ColumnInfo[] columns, bool skipEtag) {
 			TypedHashtable<string, string> aliases = new TypedHashtable<string, string>();
 			if (ddb) {
-				aliases.tk("_@etag", "etag");
-				aliases.tk("entry:entry_etag", "etag");
-				aliases.tk("odata.etag", "etag");
+				aliases.Put("_@etag", "etag");
+				aliases.Put("entry:entry_etag", "etag");
+				aliases.Put("odata.etag", "etag");
 			}
 			foreach (ColumnInfo column in columns) {
 				string name = column.GetExtraInfo("other:internalcolumnname");
-				if (AL.fM(name) || name.IndexOf("EvdeFen.") == 0 || AL.tH(column.GetExtraInfo("other:isnavigation"), false)) continue;
+				if (AL.IsNullOrEmpty(name) || name.IndexOf("EvdeFen.") == 0 || AL.ParseBool(column.GetExtraInfo("other:isnavigation"), false)) continue;
 				name = name.Replace(".", "_").Replace("/", "_");
-				if (StringHelpers.I(name, column.GetColumnName())) continue;
+				if (StringHelpers.EqualsIgnoreCase(name, column.GetColumnName())) continue;
 				name = name.ToLower();
 				if (!skipEtag && ddb && name.IndexOf("etag") == 0) continue;
-				aliases.tk(name, column.GetColumnName().ToLower());
+				aliases.Put(name, column.GetColumnName().ToLower());
 			}
 			return aliases;
 		}
 
 		/// <summary>The SQL type name of a data type.</summary>
 		public static string Q(int dataType) {
-			return DataTypeNames.tz(dataType);
+			return DataTypeNames.TypeName(dataType);
 		}
 
 		/// <summary>A name cut to 127 characters.</summary>
 		public static string bL(string text) {
-			return text.Length <= 127 ? text : StringHelpers.V(text, 0, 127);
+			return text.Length <= 127 ? text : StringHelpers.Substring(text, 0, 127);
 		}
 
 		/// <summary>The URL of a table: its href (relative to the service URL), else the service URL and its name.</summary>
 		public static string A(string baseUrl, string tableName, OperationContext context, bool strict) {
 			string url = baseUrl + tableName;
-			TableInfo table = QueryHelpers.Y(context, tableName, strict);
+			TableInfo table = QueryHelpers.FindTable(context, tableName, strict);
 			string href = table == null ? null : table.GetExtraInfo("other:TableHref");
-			if (!AL.fM(href)) {
+			if (!AL.IsNullOrEmpty(href)) {
 				url = href.ToLower().StartsWith("http://") || href.ToLower().StartsWith("https://") ? href : baseUrl + href;
 			}
 			return url;
@@ -239,13 +239,13 @@ namespace ceo190K {
 			if (!enabled) {
 				return false;
 			}
-			bool supportsExpand = AL.tH(connection.GetConnectionProperty("SupportsExpand"), true);
+			bool supportsExpand = AL.ParseBool(connection.GetConnectionProperty("SupportsExpand"), true);
 			foreach (ColumnInfo column in columns) {
-				if (AL.fM(column.GetExtraInfo("other:parententityset")) || !column.GetIsKey()) continue;
+				if (AL.IsNullOrEmpty(column.GetExtraInfo("other:parententityset")) || !column.GetIsKey()) continue;
 				ODataColumn key = new ODataColumn(column);
 				key.IsKey = true;
-				keys.tk(key.Name, key);
-				if (AL.fM(QueryHelpers.Tv(statement.GetCriteria(), key.Name))) {
+				keys.Put(key.Name, key);
+				if (AL.IsNullOrEmpty(QueryHelpers.ColumnValue(statement.GetCriteria(), key.Name))) {
 					if (!supportsExpand) {
 						throw ODataResources.CreateError("ODataQuery", "A value for {0} must be specified in the query.", key.Name);
 					}
@@ -262,19 +262,19 @@ namespace ceo190K {
 			for (int r = 1; r <= response.ns("responseheader:name"); r++) {
 				string responseValue = response.nX("responseheader:value#" + r);
 				for (int h = 1; h <= request.ns("odata:header_name"); h++) {
-					if (!StringHelpers.I(responseValue, request.nX("odata:header_name#" + h))) continue;
+					if (!StringHelpers.EqualsIgnoreCase(responseValue, request.nX("odata:header_name#" + h))) continue;
 					string headerValue = request.nX("odata:header_value#" + h);
-					if (AL.fM(headerValue)) {
-						query.E(0);
+					if (AL.IsNullOrEmpty(headerValue)) {
+						query.SetLength(0);
 						break;
 					}
-					query.lq(query.T() > 0 ? "&" : "").lq(response.nX("responseheader:name#" + r)).lq("=").lq(AL.ff(headerValue));
+					query.Append(query.Length() > 0 ? "&" : "").Append(response.nX("responseheader:name#" + r)).Append("=").Append(AL.EscapeUrl(headerValue));
 				}
 			}
-			if (query.T() > 0) {
+			if (query.Length() > 0) {
 				url = request.nX("fullurl");
 				string first = response.nX("responseheader:name#1");
-				if (url.Contains(first)) url = StringHelpers.V(url, 0, url.IndexOf(first));
+				if (url.Contains(first)) url = StringHelpers.Substring(url, 0, url.IndexOf(first));
 				if (!url.EndsWith("?") && !url.EndsWith("&")) url += url.Contains("?") ? "&" : "?";
 				url += query.ToString();
 			}
@@ -283,18 +283,18 @@ namespace ceo190K {
 
 		/// <summary>Keeps what a response's headers give the connection: the CSRF token, the cookies, the OData version.</summary>
 		public static void S(bool refresh, ExchangeDataConnection connection, OperationItem response) {
-			if ((!refresh || !AL.fM(connection.GetConnectionProperty("_sapcsrftoken"))) && !AL.fM(connection.GetConnectionProperty("_DetectedODataVersion")) || response.ns("odata:header_name") == 0) {
+			if ((!refresh || !AL.IsNullOrEmpty(connection.GetConnectionProperty("_sapcsrftoken"))) && !AL.IsNullOrEmpty(connection.GetConnectionProperty("_DetectedODataVersion")) || response.ns("odata:header_name") == 0) {
 				return;
 			}
 			for (int index = 1; index <= response.ns("odata:header_name"); index++) {
 				string name = response.nX("odata:header_name#" + index);
 				string value = response.nX("odata:header_value#" + index);
-				if (AL.fM(connection.GetConnectionProperty("_sapcsrftoken")) && StringHelpers.I(name, "X-CSRF-Token")) {
+				if (AL.IsNullOrEmpty(connection.GetConnectionProperty("_sapcsrftoken")) && StringHelpers.EqualsIgnoreCase(name, "X-CSRF-Token")) {
 					connection.SetConnectionProperty("_sapcsrftoken", value);
-				} else if (AL.fM(connection.GetConnectionProperty("_sapcookie")) && StringHelpers.I(name, "cookies")) {
+				} else if (AL.IsNullOrEmpty(connection.GetConnectionProperty("_sapcookie")) && StringHelpers.EqualsIgnoreCase(name, "cookies")) {
 					connection.SetConnectionProperty("_sapcookie", value);
-				} else if (AL.fM(connection.GetConnectionProperty("_DetectedODataVersion")) && (StringHelpers.I(name, "OData-Version") || StringHelpers.I(name, "DataServiceVersion"))) {
-					connection.SetConnectionProperty("_DetectedODataVersion", value.IndexOf(';') > -1 ? StringHelpers.V(value, 0, value.IndexOf(';')) : value);
+				} else if (AL.IsNullOrEmpty(connection.GetConnectionProperty("_DetectedODataVersion")) && (StringHelpers.EqualsIgnoreCase(name, "OData-Version") || StringHelpers.EqualsIgnoreCase(name, "DataServiceVersion"))) {
+					connection.SetConnectionProperty("_DetectedODataVersion", value.IndexOf(';') > -1 ? StringHelpers.Substring(value, 0, value.IndexOf(';')) : value);
 				}
 			}
 		}
@@ -302,15 +302,15 @@ namespace ceo190K {
 		/// <summary>The entity type of a name in a schema (by namespace or alias).</summary>
 		public static EdmEntityType Z(EdmSchema schema, string name) {
 			if (schema.B.ContainsKey(name)) {
-				return schema.B.E(name);
+				return schema.B.Get(name);
 			}
-			if (!AL.fM(schema.C) && name.StartsWith(schema.C + ".")) {
-				string shortName = StringHelpers.V(name, schema.C.Length + 1);
-				return schema.B.E(schema.I + "." + shortName);
+			if (!AL.IsNullOrEmpty(schema.C) && name.StartsWith(schema.C + ".")) {
+				string shortName = StringHelpers.Substring(name, schema.C.Length + 1);
+				return schema.B.Get(schema.I + "." + shortName);
 			}
-			if (!AL.fM(schema.I) && name.StartsWith(schema.I + ".")) {
-				string shortName = StringHelpers.V(name, schema.I.Length + 1);
-				return AL.fM(schema.C) ? null : schema.B.E(schema.C + "." + shortName);
+			if (!AL.IsNullOrEmpty(schema.I) && name.StartsWith(schema.I + ".")) {
+				string shortName = StringHelpers.Substring(name, schema.I.Length + 1);
+				return AL.IsNullOrEmpty(schema.C) ? null : schema.B.Get(schema.C + "." + shortName);
 			}
 			return null;
 		}

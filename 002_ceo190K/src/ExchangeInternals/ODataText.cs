@@ -11,7 +11,7 @@ namespace ceo190K {
 	/// <summary>The string and number helpers of the OData layer.</summary>
 	internal static partial class AL {
 		/// <summary>A JSON string's text with its escapes read (decode), else as it is.</summary>
-		public static string tz(string text, bool decode) {
+		public static string JsonUnescape(string text, bool decode) {
 			if (!decode || text == null || text.IndexOf('\\') < 0) {
 				return text;
 			}
@@ -42,33 +42,33 @@ namespace ceo190K {
 		}
 
 		/// <summary>A comma list as its items (trimmed when asked).</summary>
-		public static string[] mm(string list, bool trim) {
-			return OE(list ?? "", trim, ',');
+		public static string[] SplitCommaList(string list, bool trim) {
+			return Split(list ?? "", trim, ',');
 		}
 
 		/// <summary>A text with its XML entities read.</summary>
-		public static string fe(string value) {
+		public static string DecodeXmlEntities(string value) {
 			return value == null ? null : WebUtility.HtmlDecode(value);
 		}
 
 		/// <summary>A number, or the default when the text is not one.</summary>
-		public static double T(string value, double defaultValue, IFormatProvider culture) {
+		public static double ParseDouble(string value, double defaultValue, IFormatProvider culture) {
 			double result;
 			return double.TryParse(value, NumberStyles.Float, culture, out result) ? result : defaultValue;
 		}
 
 		/// <summary>A number with at most the given decimals.</summary>
-		public static double P(string value, int decimals, IFormatProvider culture) {
+		public static double ParseRounded(string value, int decimals, IFormatProvider culture) {
 			return Math.Round(double.Parse(value.Trim(), NumberStyles.Float, culture), decimals);
 		}
 
 		/// <summary>Paths as one comma list.</summary>
-		public static string Qb(string[] paths) {
+		public static string JoinPaths(string[] paths) {
 			return string.Join(",", paths ?? new string[0]);
 		}
 
 		/// <summary>Whether a text holds another (ignoring case when asked).</summary>
-		public static bool j(string text, string part, bool ignoreCase) {
+		public static bool Contains(string text, string part, bool ignoreCase) {
 			if (text == null || part == null) {
 				return false;
 			}
@@ -76,31 +76,31 @@ namespace ceo190K {
 		}
 
 		/// <summary>A part of a multipart body without its leading and trailing line breaks.</summary>
-		public static string QX(string part) {
+		public static string TrimLineBreaks(string part) {
 			return (part ?? "").Trim('\r', '\n');
 		}
 
 		/// <summary>Bytes as UTF-8 text.</summary>
-		public static string Oq(byte[] bytes, int offset, int count) {
+		public static string Utf8Text(byte[] bytes, int offset, int count) {
 			return Encoding.UTF8.GetString(bytes, offset, count);
 		}
 	}
 
 	internal static partial class AL {
 		/// <summary>A qualified name's last part.</summary>
-		public static string fi(string name) {
+		public static string LastNamePart(string name) {
 			int dot = Math.Max(name.LastIndexOf('.'), name.LastIndexOf('/'));
 			return dot < 0 ? name : name.Substring(dot + 1);
 		}
 
 		/// <summary>Whether a text is a whole number.</summary>
-		public static bool Mc(string value) {
+		public static bool IsWholeNumber(string value) {
 			long number;
 			return long.TryParse(value, NumberStyles.Integer, CultureInfo.InvariantCulture, out number);
 		}
 
 		/// <summary>Gives a request the paths where a response carries its error message and code (messagepath#, codepath#).</summary>
-		public static void Oh(OperationItem input, string[] messagePaths, string[] codePaths) {
+		public static void SetErrorPaths(OperationItem input, string[] messagePaths, string[] codePaths) {
 			if (input.ns("messagepath") > 0) {
 				return;
 			}
@@ -111,17 +111,17 @@ namespace ceo190K {
 
 	/// <summary>Reads a yes/no setting: true, yes, on or 1.</summary>
 	internal static class YesNoSetting {
-		public static bool E(string value) {
-			return AL.tH(value, false);
+		public static bool Parse(string value) {
+			return AL.ParseBool(value, false);
 		}
 	}
 
-	/// <summary>A log file: I opens it, u appends a message of a verbosity level.</summary>
+	/// <summary>A log file: Open opens it, Write appends a message of a verbosity level.</summary>
 	internal sealed class LogFile {
 		private readonly string path;
 		private LogFile(string path) { this.path = path; }
-		public static LogFile I(string path) { return new LogFile(path); }
-		public void u(int level, string message) {
+		public static LogFile Open(string path) { return new LogFile(path); }
+		public void Write(int level, string message) {
 			File.AppendAllText(path, DateTime.Now.ToString("s", CultureInfo.InvariantCulture) + " [" + level + "] " + message + Environment.NewLine);
 		}
 	}
@@ -138,14 +138,14 @@ namespace ceo190K {
 		public string l = "";
 	}
 
-	/// <summary>The parts of a multipart (batch) response: m takes the body, T() splits it, p counts, T(i) gives a part.</summary>
+	/// <summary>The parts of a multipart (batch) response: SetBody takes the body, Split splits it, Count counts, GetPart gives a part.</summary>
 	internal class MultipartParts {
 		private string body = "";
 		private readonly List<string> parts = new List<string>();
 
-		public void m(string text) { body = text ?? ""; }
+		public void SetBody(string text) { body = text ?? ""; }
 
-		public void T() {
+		public void Split() {
 			parts.Clear();
 			int lineEnd = body.IndexOf("\r\n", StringComparison.Ordinal);
 			string first = (lineEnd < 0 ? body : body.Substring(0, lineEnd)).Trim();
@@ -162,8 +162,8 @@ namespace ceo190K {
 				if (nested >= 0 && text.IndexOf("multipart/mixed", StringComparison.OrdinalIgnoreCase) >= 0) {
 					int start = text.IndexOf("\r\n\r\n", StringComparison.Ordinal);
 					MultipartParts inner = new MultipartParts();
-					inner.m(start < 0 ? "" : text.Substring(start + 4));
-					inner.T();
+					inner.SetBody(start < 0 ? "" : text.Substring(start + 4));
+					inner.Split();
 					parts.AddRange(inner.parts);
 					continue;
 				}
@@ -171,8 +171,8 @@ namespace ceo190K {
 			}
 		}
 
-		public int p() { return parts.Count; }
-		public string T(int index) { return parts[index]; }
+		public int Count() { return parts.Count; }
+		public string GetPart(int index) { return parts[index]; }
 	}
 
 	/// <summary>
@@ -183,17 +183,17 @@ namespace ceo190K {
 		public static string l(string content, string format, string messagePrefix, string codePrefix, string messagePaths, string codePaths, string status) {
 			Dictionary<string, string> values = Values(content, format);
 			string message = First(values, messagePaths);
-			if (AL.fM(message)) {
+			if (AL.IsNullOrEmpty(message)) {
 				return "";
 			}
 			string code = First(values, codePaths);
-			return (AL.fM(code) ? "" : code + ": ") + message;
+			return (AL.IsNullOrEmpty(code) ? "" : code + ": ") + message;
 		}
 
 		private static string First(Dictionary<string, string> values, string paths) {
 			string value;
-			foreach (string path in AL.mm(paths, true)) {
-				if (values.TryGetValue(path, out value) && !AL.fM(value)) {
+			foreach (string path in AL.SplitCommaList(paths, true)) {
+				if (values.TryGetValue(path, out value) && !AL.IsNullOrEmpty(value)) {
 					return value;
 				}
 			}
@@ -202,10 +202,10 @@ namespace ceo190K {
 
 		private static Dictionary<string, string> Values(string content, string format) {
 			Dictionary<string, string> values = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
-			if (AL.fM(content)) {
+			if (AL.IsNullOrEmpty(content)) {
 				return values;
 			}
-			if (AL.tS(format, "JSON") || content.TrimStart().StartsWith("{")) {
+			if (AL.EqualsIgnoreCase(format, "JSON") || content.TrimStart().StartsWith("{")) {
 				try {
 					Walk(new JavaScriptSerializer().DeserializeObject(content), "/json", values);
 				} catch (ArgumentException) {
@@ -251,11 +251,11 @@ namespace ceo190K {
 		/// <summary>The OAuth settings of an input item.</summary>
 		public static OAuthRequestSettings jk(OperationItem settings) {
 			OAuthRequestSettings oauth = new OAuthRequestSettings();
-			oauth.version = AL.tN(settings.nX("oauthversion"), AL.tN(settings.nX("version"), "2.0"));
-			oauth.token = AL.tN(settings.nX("oauthaccesstoken"), settings.nX("token"));
-			oauth.tokenSecret = AL.tN(settings.nX("oauthaccesstokensecret"), settings.nX("tokensecret"));
-			oauth.clientId = AL.tN(settings.nX("oauthclientid"), settings.nX("client_id"));
-			oauth.clientSecret = AL.tN(settings.nX("oauthclientsecret"), settings.nX("client_secret"));
+			oauth.version = AL.DefaultIfEmpty(settings.nX("oauthversion"), AL.DefaultIfEmpty(settings.nX("version"), "2.0"));
+			oauth.token = AL.DefaultIfEmpty(settings.nX("oauthaccesstoken"), settings.nX("token"));
+			oauth.tokenSecret = AL.DefaultIfEmpty(settings.nX("oauthaccesstokensecret"), settings.nX("tokensecret"));
+			oauth.clientId = AL.DefaultIfEmpty(settings.nX("oauthclientid"), settings.nX("client_id"));
+			oauth.clientSecret = AL.DefaultIfEmpty(settings.nX("oauthclientsecret"), settings.nX("client_secret"));
 			return oauth;
 		}
 
@@ -266,8 +266,8 @@ namespace ceo190K {
 
 		/// <summary>Takes a token the context holds when the settings gave none.</summary>
 		public void jN(OperationContext context) {
-			if (AL.fM(token)) {
-				token = AL.tN(context.nU("oauthaccesstoken"), context.nU("token"));
+			if (AL.IsNullOrEmpty(token)) {
+				token = AL.DefaultIfEmpty(context.nU("oauthaccesstoken"), context.nU("token"));
 			}
 		}
 
@@ -282,7 +282,7 @@ namespace ceo190K {
 	/// </summary>
 	internal static class OAuthSigner {
 		public static void I(OperationItem settings) {
-			if (AL.fM(settings.nX("oauthaccesstoken")) && !AL.fM(settings.nX("token"))) {
+			if (AL.IsNullOrEmpty(settings.nX("oauthaccesstoken")) && !AL.IsNullOrEmpty(settings.nX("token"))) {
 				settings.yc("oauthaccesstoken", settings.nX("token"));
 			}
 		}
@@ -297,7 +297,7 @@ namespace ceo190K {
 			parameters["oauth_signature_method"] = "HMAC-SHA1";
 			parameters["oauth_timestamp"] = ((long)(DateTime.UtcNow - new DateTime(1970, 1, 1)).TotalSeconds).ToString(CultureInfo.InvariantCulture);
 			parameters["oauth_version"] = "1.0";
-			if (!AL.fM(oauth.token)) {
+			if (!AL.IsNullOrEmpty(oauth.token)) {
 				parameters["oauth_token"] = oauth.token;
 			}
 			Uri uri = new Uri(url);
@@ -305,7 +305,7 @@ namespace ceo190K {
 			if (uri.Query.Length > 1) {
 				pairs.AddRange(uri.Query.Substring(1).Split('&'));
 			}
-			if (AL.tS(oauth.contentType, "application/x-www-form-urlencoded") && !AL.fM(oauth.body)) {
+			if (AL.EqualsIgnoreCase(oauth.contentType, "application/x-www-form-urlencoded") && !AL.IsNullOrEmpty(oauth.body)) {
 				pairs.AddRange(oauth.body.Split('&'));
 			}
 			List<string> all = new List<string>();
@@ -358,28 +358,23 @@ namespace ceo190K {
 	}
 
 	internal static partial class AL {
-		/// <summary>Whether two texts are equal, ignoring case.</summary>
-		public static bool tL(string a, string b) {
-			return string.Equals(a, b, StringComparison.OrdinalIgnoreCase);
-		}
-
 		/// <summary>A value percent-encoded as OAuth 1.0 signs it (RFC 3986).</summary>
-		public static string fO(string value) {
+		public static string PercentEncode(string value) {
 			return Uri.EscapeDataString(value ?? "");
 		}
 
 		/// <summary>The extension of a file path.</summary>
-		public static string MM(string path) {
+		public static string FileExtension(string path) {
 			return Path.GetExtension(path ?? "");
 		}
 
 		/// <summary>A text in lower case.</summary>
-		public static string MP(string value) {
+		public static string ToLower(string value) {
 			return (value ?? "").ToLowerInvariant();
 		}
 
 		/// <summary>The MD5 hash of bytes.</summary>
-		public static byte[] QM(byte[] bytes) {
+		public static byte[] Md5(byte[] bytes) {
 			using (MD5 md5 = MD5.Create()) {
 				return md5.ComputeHash(bytes);
 			}

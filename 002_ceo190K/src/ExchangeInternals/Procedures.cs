@@ -16,25 +16,25 @@ namespace ceo190K {
 			r.yh("foldername", base.c.ToLower());
 
 			string inserts = U.p();
-			if (AL.fM(inserts) || inserts.Equals("|")) {
+			if (AL.IsNullOrEmpty(inserts) || inserts.Equals("|")) {
 				throw new OperationException("ExchangeError", "You must specify column(s) to insert");
 			}
-			string[] names = U.V().m(typeof(string));
-			string[] values = U.H().m(typeof(string));
+			string[] names = U.V().ToArray(typeof(string));
+			string[] values = U.H().ToArray(typeof(string));
 			foreach (ColumnInfo column in djh.A()) {
 				int index = m(names, column.GetColumnName());
 				if (index > -1) {
 					string xpath = column.GetExtraInfo("other:XPath");
-					xpath = AL.fM(xpath) ? ExchangeProcedureBase.N(base.c) + "/" + names[index] : xpath;
+					xpath = AL.IsNullOrEmpty(xpath) ? ExchangeProcedureBase.N(base.c) + "/" + names[index] : xpath;
 					r.yh("fieldotherxpath#", xpath);
-					r.yh("fieldotherindex#", AL.tN(column.GetExtraInfo("other:FieldIndex"), ""));
+					r.yh("fieldotherindex#", AL.DefaultIfEmpty(column.GetExtraInfo("other:FieldIndex"), ""));
 					r.yh("fieldname#", names[index]);
 					r.yh("fieldvalue#", values[index]);
 				}
 			}
 			// A ParentFolderId among the values names the folder the item is created in.
 			string parentFolderId = U.G();
-			if (!AL.fM(parentFolderId)) {
+			if (!AL.IsNullOrEmpty(parentFolderId)) {
 				r.yh("folderid", parentFolderId);
 			}
 			e.Clear();
@@ -43,17 +43,17 @@ namespace ceo190K {
 
 		public string c() {
 			TextBuilder info = new TextBuilder();
-			info.lq("<mirorel:info                     desc='Adds an entity to Exchange.'>");
-			info.lq("<input name='*'               desc='Inputs may vary for various operations.' />");
-			info.lq("<output name='ItemId'         desc='The id of the created item.' />");
-			info.lq("<output name='ChangeKey'      desc='The change key of the created item.' />");
-			info.lq("</mirorel:info>");
+			info.Append("<mirorel:info                     desc='Adds an entity to Exchange.'>");
+			info.Append("<input name='*'               desc='Inputs may vary for various operations.' />");
+			info.Append("<output name='ItemId'         desc='The id of the created item.' />");
+			info.Append("<output name='ChangeKey'      desc='The change key of the created item.' />");
+			info.Append("</mirorel:info>");
 			return info.ToString();
 		}
 
 		public void Ut(OperationItem result) {
-			if (!AL.fM(result.nX("ItemId"))) context.Ul("ItemId", result.nX("ItemId"));
-			if (!AL.fM(result.nX("ChangeKey"))) context.Ul("ChangeKey", result.nX("ChangeKey"));
+			if (!AL.IsNullOrEmpty(result.nX("ItemId"))) context.Ul("ItemId", result.nX("ItemId"));
+			if (!AL.IsNullOrEmpty(result.nX("ChangeKey"))) context.Ul("ChangeKey", result.nX("ChangeKey"));
 			context.Ul("@affectedrows", "1");
 			context.qP();
 		}
@@ -73,26 +73,26 @@ namespace ceo190K {
 			r.yh("foldername", base.c.ToLower());
 
 			string itemIds = context.nU("ItemId");
-			if (AL.fM(itemIds)) {
+			if (AL.IsNullOrEmpty(itemIds)) {
 				itemIds = x(base.c, U.B(r));
 			}
-			if (AL.fM(itemIds)) {
+			if (AL.IsNullOrEmpty(itemIds)) {
 				return;
 			}
 			string changeKey = U.j();
-			foreach (string itemId in AL.OE(itemIds, true, ',')) {
+			foreach (string itemId in AL.Split(itemIds, true, ',')) {
 				r.yc("itemid", itemId);
-				r.yc("itemchangekey", AL.fM(changeKey) ? this.j(base.c, itemId) : changeKey);
+				r.yc("itemchangekey", AL.IsNullOrEmpty(changeKey) ? this.j(base.c, itemId) : changeKey);
 				context.ci(new DeleteItemOperation(), r, this);
 			}
 		}
 
 		public string c() {
 			TextBuilder info = new TextBuilder();
-			info.lq("<mirorel:info                     desc='Deletes an entity from Exchange.'>");
-			info.lq("<input name='*'               desc='Inputs may vary for various operations.' />");
-			info.lq("<output name='@affectedrows'  desc='The number of items deleted.' />");
-			info.lq("</mirorel:info>");
+			info.Append("<mirorel:info                     desc='Deletes an entity from Exchange.'>");
+			info.Append("<input name='*'               desc='Inputs may vary for various operations.' />");
+			info.Append("<output name='@affectedrows'  desc='The number of items deleted.' />");
+			info.Append("</mirorel:info>");
 			return info.ToString();
 		}
 

@@ -19,7 +19,7 @@ namespace ceo190K {
 	/// <summary>Name comparison used when matching column names.</summary>
 	internal static class NameComparison {
 		/// <summary>Whether two identifiers name the same thing: case is ignored, and so are enclosing brackets or quotes.</summary>
-		public static bool VH(string a, string b) {
+		public static bool SameName(string a, string b) {
 			return string.Equals(Plain(a), Plain(b), StringComparison.OrdinalIgnoreCase);
 		}
 
@@ -41,7 +41,7 @@ namespace ceo190K {
 	/// <summary>
 	/// The columns of one table, as the metadata gave them: A lists them, r finds one by name.
 	/// </summary>
-	internal class TableColumns : KListing<ColumnInfo>, IColumnListing<ColumnInfo> {
+	internal class TableColumns : ListingBase<ColumnInfo>, IColumnListing<ColumnInfo> {
 		public TableColumns() : base(null) { }
 
 		public TableColumns(ColumnInfo[] columns) : base(columns) { }
@@ -52,7 +52,7 @@ namespace ceo190K {
 
 		public ColumnInfo r(string name) {
 			foreach (ColumnInfo column in items) {
-				if (NameComparison.VH(column.GetColumnName(), name)) {
+				if (NameComparison.SameName(column.GetColumnName(), name)) {
 					return column;
 				}
 			}
@@ -61,7 +61,7 @@ namespace ceo190K {
 
 		/// <summary>The place of a column by name, or -1 (the table is not checked).</summary>
 		public int u(string name, string table) {
-			return items.FindIndex(c => NameComparison.VH(c.GetColumnName(), name));
+			return items.FindIndex(c => NameComparison.SameName(c.GetColumnName(), name));
 		}
 
 		public ColumnInfo N(int i) { return items[i]; }
@@ -92,7 +92,7 @@ namespace ceo190K {
 		/// column may stand on either side; an IN list gives its values joined by "||". False when
 		/// the criteria does not compare a column with values.
 		/// </summary>
-		public static bool l(SqlCriteria criteria, TextSlot column, TextSlot value, TableColumns cache, ComparisonType comparison, string dateFormat) {
+		public static bool ReadComparison(SqlCriteria criteria, TextSlot column, TextSlot value, TableColumns cache, ComparisonType comparison, string dateFormat) {
 			SqlExpression left = criteria.GetLeft();
 			SqlExpression right = criteria.GetRight();
 			if (!(left is SqlColumn) && right is SqlColumn) {
@@ -131,7 +131,7 @@ namespace ceo190K {
 			if (value == null || value.IsNull()) {
 				return "";
 			}
-			return AL.fM(dateFormat) ? value.GetValueAsString() : value.GetValueAsString(dateFormat);
+			return AL.IsNullOrEmpty(dateFormat) ? value.GetValueAsString() : value.GetValueAsString(dateFormat);
 		}
 
 		/// <summary>
@@ -141,7 +141,7 @@ namespace ceo190K {
 		public static void H(SqlCriteria criteria, SimpleList<string> values, string column, int max) {
 			SqlColumn left = criteria.GetLeft() as SqlColumn;
 			SqlExpressionList list = criteria.GetRight() as SqlExpressionList;
-			if (left == null || list == null || !NameComparison.VH(left.GetColumnName(), column)) {
+			if (left == null || list == null || !NameComparison.SameName(left.GetColumnName(), column)) {
 				return;
 			}
 			foreach (SqlExpression item in list.GetExprList()) {
@@ -156,7 +156,7 @@ namespace ceo190K {
 		/// The value side of the first comparison of the column in the criteria (joined by AND or
 		/// OR); with likeOnly only a LIKE comparison counts.
 		/// </summary>
-		public static SqlExpression m(SqlConditionNode criteria, string name, bool likeOnly) {
+		public static SqlExpression FirstComparisonValue(SqlConditionNode criteria, string name, bool likeOnly) {
 			foreach (SqlCriteria c in Comparisons(criteria)) {
 				if (IsColumn(c.GetLeft(), name) && (!likeOnly || c.GetOperator() == ComparisonType.LIKE)) {
 					return c.GetRight();
@@ -182,12 +182,12 @@ namespace ceo190K {
 		}
 
 		/// <summary>The parameter of a name (with or without its @), or null.</summary>
-		public static QueryParameter G(QueryParameterCollection parameters, string name) {
+		public static QueryParameter FindParameter(QueryParameterCollection parameters, string name) {
 			if (parameters == null || name == null) {
 				return null;
 			}
 			foreach (QueryParameter p in parameters) {
-				if (StringHelpers.I(p.GetName().TrimStart('@', ':'), name.TrimStart('@', ':'))) {
+				if (StringHelpers.EqualsIgnoreCase(p.GetName().TrimStart('@', ':'), name.TrimStart('@', ':'))) {
 					return p;
 				}
 			}
@@ -195,7 +195,7 @@ namespace ceo190K {
 		}
 
 		private static bool IsColumn(SqlExpression e, string name) {
-			return e is SqlGeneralColumn && NameComparison.VH(((SqlColumn)e).GetColumnName(), name);
+			return e is SqlGeneralColumn && NameComparison.SameName(((SqlColumn)e).GetColumnName(), name);
 		}
 
 		private static IEnumerable<SqlCriteria> Comparisons(SqlExpression e) {
@@ -212,7 +212,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>The metadata of a column by name; an unknown name is an error.</summary>
-		public static ColumnInfo A(string name, TableColumns cache) {
+		public static ColumnInfo ColumnByName(string name, TableColumns cache) {
 			ColumnInfo column = cache.r(name);
 			if (column == null) {
 				throw new OperationException("ExchangeError", "Unknown column [" + name + "].");

@@ -10,7 +10,7 @@ namespace ceo190K {
 		internal enum CountMode { calcNone, calcRows, calcSelevAndRows }
 
 		/// <summary>What became of one criteria: turned into a filter (eval), taken otherwise (handled), or left for the engine (skipsql).</summary>
-		internal enum ex { eval, handled, skipsql }
+		internal enum CriteriaOutcome { eval, handled, skipsql }
 	}
 
 	/// <summary>
@@ -29,7 +29,7 @@ namespace ceo190K {
 		internal enum OperandKind { MARK_FIELD, KEYWORD_TABLE, FORMULA, STRING_CONSTANT, NUMERIC_CONSTANT, DATE_CONSTANT, DATETIME_CONSTANT, TIME_CONSTANT }
 
 		/// <summary>Fills an operand from a literal or a bound parameter: its kind by the value's type and its text (null for NULL).</summary>
-		public static ComparisonOperand Z(SqlValueExpression expression, ComparisonOperand operand) {
+		public static ComparisonOperand OperandFromValue(SqlValueExpression expression, ComparisonOperand operand) {
 			SqlValue value = expression.GetValue();
 			operand.D = Kind(value);
 			operand.C = value.IsNull() ? null : value.GetValueAsString();
@@ -37,7 +37,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>Fills an operand from an IN list: the values' texts, the kind of the first.</summary>
-		public static ComparisonOperand Tm(SqlExpressionList list, ComparisonOperand operand) {
+		public static ComparisonOperand OperandFromList(SqlExpressionList list, ComparisonOperand operand) {
 			operand.l = new SimpleList<string>();
 			operand.D = OperandKind.STRING_CONSTANT;
 			operand.C = "";
@@ -73,15 +73,15 @@ namespace ceo190K {
 		T Current { get; }
 	}
 
-	/// <summary>A cursor over a map's keys: nM moves on, nd gives the key.</summary>
+	/// <summary>A cursor over a map's keys: MoveNext moves on, Key gives the key.</summary>
 	internal sealed class KeyCursor {
 		private readonly IEnumerator keys;
 
 		public KeyCursor(ICollection keys) {
 			this.keys = new ArrayList(keys).GetEnumerator();
 		}
-		public bool nM() { return keys.MoveNext(); }
-		public object nd() { return keys.Current; }
+		public bool MoveNext() { return keys.MoveNext(); }
+		public object Key() { return keys.Current; }
 	}
 
 	/// <summary>A column listing asked whether it holds a column (H).</summary>
@@ -107,31 +107,31 @@ namespace ceo190K {
 		/// </summary>
 		public static bool Y(IDataConnection connection, string url) {
 			string setting = connection.GetConnectionProperty("ApplyTransformations");
-			return !AL.fM(setting) ? Transformations(setting) : ODataMetadataParser.S(Source(connection, url));
+			return !AL.IsNullOrEmpty(setting) ? Transformations(setting) : ODataMetadataParser.S(Source(connection, url));
 		}
 		public static bool K(IDataConnection connection, string url) {
 			string setting = connection.GetConnectionProperty("ApplyTransformations");
-			return !AL.fM(setting) ? Transformations(setting) : ODataMetadataParser.T(Source(connection, url));
+			return !AL.IsNullOrEmpty(setting) ? Transformations(setting) : ODataMetadataParser.T(Source(connection, url));
 		}
 		public static bool G(IDataConnection connection, string url) {
 			string setting = connection.GetConnectionProperty("ApplyTransformations");
-			return !AL.fM(setting) ? Transformations(setting) : ODataMetadataParser.m(Source(connection, url));
+			return !AL.IsNullOrEmpty(setting) ? Transformations(setting) : ODataMetadataParser.m(Source(connection, url));
 		}
 
 		/// <summary>The aggregate functions sent to the service: the AggregationFormulas setting, else the defaults.</summary>
 		public static string[] Y(IDataConnection connection) {
 			string formulas = connection.GetConnectionProperty("AggregationFormulas");
-			return AL.fM(formulas) ? dcu : AL.mm(formulas, true);
+			return AL.IsNullOrEmpty(formulas) ? dcu : AL.SplitCommaList(formulas, true);
 		}
 
 		private static string Source(IDataConnection connection, string url) {
 			string file = connection.GetConnectionProperty("HTTPTestFile");
-			return AL.fM(file) ? url : file;
+			return AL.IsNullOrEmpty(file) ? url : file;
 		}
 
 		private static bool Transformations(string value) {
-			if (AL.tS(value, "All")) return true;
-			if (AL.tS(value, "Off")) return false;
+			if (AL.EqualsIgnoreCase(value, "All")) return true;
+			if (AL.EqualsIgnoreCase(value, "Off")) return false;
 			return value.ToLower().Contains("aggregate");
 		}
 	}

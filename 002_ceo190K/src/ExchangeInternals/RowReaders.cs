@@ -4,17 +4,17 @@ using System.Text;
 
 namespace ceo190K {
 	/// <summary>Takes each row a reader publishes (cy: the row stands as the context's current item and is published there).</summary>
-	internal interface Vs {
+	internal interface IRowSink {
 		void cy(OperationContext settings);
 	}
 
 	/// <summary>Takes the rows of a batch at once.</summary>
-	internal interface Vu {
+	internal interface IRowBatchSink {
 		void cF(SimpleList<OperationItem> rows);
 	}
 
 	/// <summary>The owner of a reader: takes its rows.</summary>
-	internal interface VA : Vs, Vu {
+	internal interface IRowReaderOwner : IRowSink, IRowBatchSink {
 	}
 
 	/// <summary>
@@ -34,7 +34,7 @@ namespace ceo190K {
 		protected internal OrderedNameMap aik = new OrderedNameMap();
 		protected internal ObjectList ail = new ObjectList();
 		protected internal bool aja = true;
-		protected internal VA owner = null;
+		protected internal IRowReaderOwner owner = null;
 		protected internal OrderedNameMap map = new OrderedNameMap();
 		protected internal SimpleList<string> repeats = new SimpleList<string>();
 		protected internal SimpleList<string> subRepeats = new SimpleList<string>();
@@ -58,7 +58,7 @@ namespace ceo190K {
 		}
 
 		public void f(int readMode) { mode = readMode; }
-		public void B(VA target) { owner = target; }
+		public void B(IRowReaderOwner target) { owner = target; }
 		public void Y(char pathSeparator) { separator = pathSeparator; }
 		/// <summary>Names for the repeat elements themselves (path to column), added to the map.</summary>
 		public void K(OrderedNameMap repeatNames) { Add(repeatNames); }
@@ -93,7 +93,7 @@ namespace ceo190K {
 		private void Add(OrderedNameMap columns) {
 			if (columns == null) return;
 			foreach (string path in columns.Keys()) {
-				map.j(Trim(path), columns.p(path));
+				map.Put(Trim(path), columns.Get(path));
 			}
 		}
 
@@ -131,9 +131,9 @@ namespace ceo190K {
 				return;
 			}
 			if (name.Length > 0) {
-				aio.lq("/" + Segment(name));
+				aio.Append("/" + Segment(name));
 			}
-			u.E(0);
+			u.SetLength(0);
 			hasValue = false;
 		}
 
@@ -142,8 +142,8 @@ namespace ceo190K {
 				Capture(text, false);
 				return;
 			}
-			u.E(0);
-			u.lq(text);
+			u.SetLength(0);
+			u.Append(text);
 			hasValue = true;
 		}
 
@@ -171,20 +171,20 @@ namespace ceo190K {
 			string path = aio.ToString();
 			if (hasValue) {
 				string text = u.ToString();
-				Value(path, parser.quoted || text != "null" ? AL.tz(text, true) : null);
+				Value(path, parser.quoted || text != "null" ? AL.JsonUnescape(text, true) : null);
 				hasValue = false;
 			}
 			if (name.Length > 0 && path.Length > 0) {
-				aio.C(path.LastIndexOf('/'), path.Length);
+				aio.Delete(path.LastIndexOf('/'), path.Length);
 			}
 		}
 
 		/// <summary>A value at a path: to its mapped column, else to the row's column of its path, else kept for the rows.</summary>
 		private void Value(string path, string value) {
-			string column = (string)map.p(path);
+			string column = (string)map.Get(path);
 			if (row == null) {
 				if (column != null) {
-					outside.j(column, value);
+					outside.Put(column, value);
 				}
 				return;
 			}
@@ -204,25 +204,25 @@ namespace ceo190K {
 		/// <summary>Puts a value in a row at its column's place (aik), a new column at the end.</summary>
 		internal static void Set(OrderedNameMap aik, ObjectList values, string column, string value) {
 			if (!aik.ContainsKey(column)) {
-				aik.j(column, aik.o());
+				aik.Put(column, aik.Size());
 			}
-			int place = (int)aik.p(column);
-			while (values.u() <= place) {
+			int place = (int)aik.Get(column);
+			while (values.Size() <= place) {
 				values.Add(null);
 			}
 			values[place] = value;
 		}
 
 		/// <summary>Publishes the rows positionally (the values outside the rows, when given, added to each) to the owner, else to the context.</summary>
-		internal static void Publish(ObjectList rows, OrderedNameMap outside, OrderedNameMap aik, OperationContext settings, VA owner) {
+		internal static void Publish(ObjectList rows, OrderedNameMap outside, OrderedNameMap aik, OperationContext settings, IRowReaderOwner owner) {
 			foreach (object item in rows) {
 				ObjectList values = (ObjectList)item;
 				if (outside != null) {
 					foreach (string name in outside.Keys()) {
-						Set(aik, values, name, Convert.ToString(outside.p(name)));
+						Set(aik, values, name, Convert.ToString(outside.Get(name)));
 					}
 				}
-				while (values.u() < aik.o()) {
+				while (values.Size() < aik.Size()) {
 					values.Add(null);
 				}
 				OperationItem published = settings.qX();

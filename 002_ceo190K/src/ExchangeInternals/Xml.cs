@@ -61,7 +61,7 @@ namespace ceo190K {
 			rows = new SimpleList<OperationItem>();
 			XmlDocument document = new XmlDocument();
 			document.LoadXml(xml);
-			string path = AL.fM(repeatPath) ? rowPath : repeatPath;
+			string path = AL.IsNullOrEmpty(repeatPath) ? rowPath : repeatPath;
 			foreach (XmlElement row in Select(document, path)) {
 				OperationItem item = new OperationItem();
 				if (mappings != null) {
@@ -87,7 +87,7 @@ namespace ceo190K {
 		}
 
 		private string Name(string name) {
-			if (AL.fM(prefix) || name.IndexOf(':') >= 0) {
+			if (AL.IsNullOrEmpty(prefix) || name.IndexOf(':') >= 0) {
 				return name;
 			}
 			return prefix + ":" + name;
@@ -103,7 +103,7 @@ namespace ceo190K {
 						values.Add(node.OuterXml);
 					}
 					else if (kind == 2) {
-						values.Add(Encoding.UTF8.GetString(AL.fz(node.InnerText.Trim())));
+						values.Add(Encoding.UTF8.GetString(AL.FromBase64(node.InnerText.Trim())));
 					}
 					else {
 						string text = node is XmlAttribute ? node.Value : node.InnerText;
@@ -202,7 +202,7 @@ namespace ceo190K {
 			int position = -1;
 			int open = step.IndexOf('[');
 			if (open > 0 && step.EndsWith("]")) {
-				position = AL.tm(step.Substring(open + 1, step.Length - open - 2), -1);
+				position = AL.ParseInt(step.Substring(open + 1, step.Length - open - 2), -1);
 				step = step.Substring(0, open);
 			}
 			List<XmlElement> found = new List<XmlElement>();
@@ -231,10 +231,10 @@ namespace ceo190K {
 			}
 			List<XmlElement> elements = null;
 			string[] steps = Steps(path);
-			string[] currentRowSteps = Steps(AL.fM(repeatPath) ? rowPath : repeatPath);
+			string[] currentRowSteps = Steps(AL.IsNullOrEmpty(repeatPath) ? rowPath : repeatPath);
 			XmlElement start = row;
 			string[] baseSteps = currentRowSteps;
-			if (!StartsWith(steps, baseSteps) && !AL.fM(repeatPath) && StartsWith(steps, Steps(rowPath))) {
+			if (!StartsWith(steps, baseSteps) && !AL.IsNullOrEmpty(repeatPath) && StartsWith(steps, Steps(rowPath))) {
 				baseSteps = Steps(rowPath);
 				start = row;
 				for (int i = currentRowSteps.Length; i > baseSteps.Length && start != null; i--) {
@@ -284,11 +284,11 @@ namespace ceo190K {
 	}
 
 	/// <summary>
-	/// Builds an XML fragment from paths: B("t:A/t:B", value) writes value into nested elements,
+	/// Builds an XML fragment from paths: Set("t:A/t:B", value) writes value into nested elements,
 	/// "t:A/t:B[1]" addresses the second element of that name, "t:A/t:B@Key" an attribute.
-	/// With H(true) the fragment starts with an XML declaration.
+	/// With WriteDeclaration(true) the fragment starts with an XML declaration.
 	/// </summary>
-	internal class gA {
+	internal class XmlPathBuilder {
 		private sealed class Node {
 			public string Name;
 			public string Text;
@@ -299,9 +299,9 @@ namespace ceo190K {
 		private readonly Node root = new Node();
 		private bool declaration;
 
-		public void H(bool value) { declaration = value; }
+		public void WriteDeclaration(bool value) { declaration = value; }
 
-		public void B(string path, string value) {
+		public void Set(string path, string value) {
 			string attribute = null;
 			int at = path.LastIndexOf('@');
 			if (at >= 0 && path.IndexOf('/', at) < 0) {
@@ -314,7 +314,7 @@ namespace ceo190K {
 				int position = 0;
 				int open = step.IndexOf('[');
 				if (open > 0 && step.EndsWith("]")) {
-					position = AL.tm(step.Substring(open + 1, step.Length - open - 2), 0);
+					position = AL.ParseInt(step.Substring(open + 1, step.Length - open - 2), 0);
 					name = step.Substring(0, open);
 				}
 				List<Node> same = current.Children.FindAll(n => n.Name == name);

@@ -20,7 +20,7 @@ namespace ceo190K {
 		private readonly OrderedNameMap aik = new OrderedNameMap();
 		private readonly ObjectList rows = new ObjectList();
 		private readonly OrderedNameMap outside = new OrderedNameMap();
-		private VA owner = null;
+		private IRowReaderOwner owner = null;
 		private bool documentValues = true;
 		private string path = "";
 		private string rowPath = null;
@@ -38,7 +38,7 @@ namespace ceo190K {
 		public void C(bool value) { documentValues = value; }
 		public void cg(OrderedNameMap columns) {
 			foreach (string key in columns.Keys()) {
-				map.j(key, columns.p(key));
+				map.Put(key, columns.Get(key));
 			}
 		}
 		/// <summary>The content type: the text comes decoded, so it changes nothing here.</summary>
@@ -56,12 +56,12 @@ namespace ceo190K {
 
 		/// <summary>Publishes the rows read.</summary>
 		public void ev() {
-			B = rows.u();
+			B = rows.Size();
 			JsonRowReader.Publish(rows, documentValues ? outside : null, aik, settings, owner);
 			rows.Clear();
 		}
 
-		protected void Owner(VA target) { owner = target; }
+		protected void Owner(IRowReaderOwner target) { owner = target; }
 		protected void Nested(SimpleList<string> paths) {
 			foreach (string p in paths) {
 				subRepeats.Add(p.TrimEnd('/'));
@@ -109,10 +109,10 @@ namespace ceo190K {
 		public void M(string value) { text += value; }
 
 		private void Value(string at, string value, bool element) {
-			string column = (string)map.p(at);
+			string column = (string)map.Get(at);
 			if (row == null) {
 				if (column != null) {
-					outside.j(column, value);
+					outside.Put(column, value);
 				}
 				return;
 			}
@@ -145,7 +145,7 @@ namespace ceo190K {
 		/// <summary>Reading options of the stream reader (validation, whitespace) that the event reader does not need.</summary>
 		public void K(bool value) { }
 		public void I(bool value) { }
-		public void Z(VA target) { Owner(target); }
+		public void Z(IRowReaderOwner target) { Owner(target); }
 		public void S(OrderedNameMap collections) { cg(collections); }
 		public void G(SimpleList<string> nestedRepeats) { Nested(nestedRepeats); }
 		public void R(OrderedNameMap columns, SimpleList<string> repeatPaths, bool replace) { Replace(columns, repeatPaths); }

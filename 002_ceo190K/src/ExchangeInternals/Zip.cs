@@ -69,7 +69,7 @@ namespace ceo190K {
 			chh = 2;
 			try {
 				using (ZipArchiveWriter output = new ZipArchiveWriter(new FileStream(ArchiveFile, FileMode.Create, FileAccess.ReadWrite), NameEncoding())) {
-					for (int index = 0; index < O.u() && !chi; index++) {
+					for (int index = 0; index < O.Size() && !chi; index++) {
 						Ft(index, output);
 					}
 				}
@@ -82,25 +82,25 @@ namespace ceo190K {
 
 		/// <summary>Writes one entry: a folder (attribute 16) as its name, else the content of its file.</summary>
 		protected internal virtual void Ft(int index, ZipArchiveWriter output) {
-			ZipEntry entry = (ZipEntry)O.m(index);
+			ZipEntry entry = (ZipEntry)O.Get(index);
 			bool[] skip = new bool[1];
 			A(index, skip);
 			if (skip[0]) return;
-			ZipEntryHeader header = new ZipEntryHeader(entry.r());
-			header.T(8);
-			header.Pb(entry.a);
-			bool folder = (entry.a & 16) != 0 || entry.r().EndsWith("/", StringComparison.Ordinal);
-			if (!folder && File.Exists(entry.iK())) {
-				header.time = File.GetLastWriteTime(entry.iK());
+			ZipEntryHeader header = new ZipEntryHeader(entry.GetName());
+			header.SetMethod(8);
+			header.SetAttributes(entry.a);
+			bool folder = (entry.a & 16) != 0 || entry.GetName().EndsWith("/", StringComparison.Ordinal);
+			if (!folder && File.Exists(entry.GetFile())) {
+				header.time = File.GetLastWriteTime(entry.GetFile());
 			} else {
-				header.mQ();
+				header.DateNow();
 			}
-			output.gd(header);
+			output.BeginEntry(header);
 			if (!folder) {
-				byte[] content = File.ReadAllBytes(entry.iK());
-				output.cc(content, 0, content.Length);
+				byte[] content = File.ReadAllBytes(entry.GetFile());
+				output.Write(content, 0, content.Length);
 			}
-			output.Md();
+			output.EndEntry();
 			B(index);
 		}
 
@@ -113,13 +113,13 @@ namespace ceo190K {
 				if (a != null) a.Dispose();
 				a = new ZipArchiveReader(ArchiveFile, NameEncoding());
 				O.Clear();
-				for (int index = 0; index < a.f(); index++) {
-					ZipEntryHeader header = a.Q(index);
+				for (int index = 0; index < a.Count(); index++) {
+					ZipEntryHeader header = a.GetHeader(index);
 					lX();
-					ZipEntry entry = (ZipEntry)O.m(index);
-					entry.B(header.name);
-					entry.Z(Path.Combine(ExtractToPath, header.name.TrimStart('/')));
-					entry.K(header.attributes);
+					ZipEntry entry = (ZipEntry)O.Get(index);
+					entry.SetName(header.name);
+					entry.SetFile(Path.Combine(ExtractToPath, header.name.TrimStart('/')));
+					entry.SetAttributes(header.attributes);
 				}
 			} catch (IOException ex) {
 				O.Clear();
@@ -131,12 +131,12 @@ namespace ceo190K {
 
 		/// <summary>Extracts one entry of the archive read: a folder is created, a file written.</summary>
 		protected internal virtual void wl(int index) {
-			ZipEntry entry = (ZipEntry)O.m(index);
+			ZipEntry entry = (ZipEntry)O.Get(index);
 			try {
-				if ((entry.a & 16) != 0 || entry.r().EndsWith("/", StringComparison.Ordinal)) {
-					Directory.CreateDirectory(entry.iK());
+				if ((entry.a & 16) != 0 || entry.GetName().EndsWith("/", StringComparison.Ordinal)) {
+					Directory.CreateDirectory(entry.GetFile());
 				} else {
-					k(entry.iK(), entry.r(), a.u(index), a.Q(index).mN(), index);
+					k(entry.GetFile(), entry.GetName(), a.OpenEntry(index), a.GetHeader(index).GetTime(), index);
 				}
 			} catch (IOException ex) {
 				C(ex);
@@ -186,14 +186,14 @@ namespace ceo190K {
 		internal int a;
 		internal string comment = "";
 
-		public string r() { return name; }
-		public void B(string value) { name = value ?? ""; }
+		public string GetName() { return name; }
+		public void SetName(string value) { name = value ?? ""; }
 		/// <summary>The file the entry is written from or extracted to.</summary>
-		public string iK() { return file; }
-		public void Z(string value) { file = value ?? ""; }
-		public void K(int value) { a = value; }
+		public string GetFile() { return file; }
+		public void SetFile(string value) { file = value ?? ""; }
+		public void SetAttributes(int value) { a = value; }
 		/// <summary>The entry's comment, kept with it (System.IO.Compression writes none).</summary>
-		public void j(string value) { comment = value ?? ""; }
+		public void SetComment(string value) { comment = value ?? ""; }
 	}
 
 	/// <summary>The header of an entry written or read: name, method (8 deflated, 0 stored), time, attributes, extra field.</summary>
@@ -206,15 +206,15 @@ namespace ceo190K {
 		internal byte[] extra = new byte[0];
 
 		public ZipEntryHeader(string name) { this.name = name; }
-		public void PP(byte[] value) { extra = value ?? new byte[0]; }
-		public void T(int value) { method = value; }
+		public void SetExtra(byte[] value) { extra = value ?? new byte[0]; }
+		public void SetMethod(int value) { method = value; }
 		/// <summary>Dates the entry now.</summary>
-		public void mQ() { time = DateTime.Now; }
-		public void Pb(int value) { attributes = value; }
-		public DateTime mN() { return time; }
+		public void DateNow() { time = DateTime.Now; }
+		public void SetAttributes(int value) { attributes = value; }
+		public DateTime GetTime() { return time; }
 	}
 
-	/// <summary>Writes entries into a ZIP archive: gd starts one, cc writes its data, Md ends it.</summary>
+	/// <summary>Writes entries into a ZIP archive: BeginEntry starts one, Write writes its data, EndEntry ends it.</summary>
 	internal sealed class ZipArchiveWriter : IDisposable {
 		private readonly ZipArchive archive;
 		private Stream current;
@@ -223,28 +223,28 @@ namespace ceo190K {
 			archive = new ZipArchive(output, ZipArchiveMode.Create, false, names);
 		}
 
-		public void gd(ZipEntryHeader header) {
-			Md();
+		public void BeginEntry(ZipEntryHeader header) {
+			EndEntry();
 			ZipArchiveEntry entry = archive.CreateEntry(header.name, header.method == 0 ? CompressionLevel.NoCompression : CompressionLevel.Optimal);
 			entry.LastWriteTime = header.time;
 			entry.ExternalAttributes = header.attributes;
 			current = entry.Open();
 		}
 
-		public void cc(byte[] buffer, int offset, int count) { current.Write(buffer, offset, count); }
+		public void Write(byte[] buffer, int offset, int count) { current.Write(buffer, offset, count); }
 
-		public void Md() {
+		public void EndEntry() {
 			if (current != null) current.Dispose();
 			current = null;
 		}
 
 		public void Dispose() {
-			Md();
+			EndEntry();
 			archive.Dispose();
 		}
 	}
 
-	/// <summary>Reads a ZIP archive: f counts the entries, Q gives one's header, u opens its data.</summary>
+	/// <summary>Reads a ZIP archive: Count counts the entries, GetHeader gives one's header, OpenEntry opens its data.</summary>
 	internal sealed class ZipArchiveReader : IDisposable {
 		private readonly ZipArchive archive;
 
@@ -252,9 +252,9 @@ namespace ceo190K {
 			archive = new ZipArchive(new FileStream(file, FileMode.Open, FileAccess.Read), ZipArchiveMode.Read, false, names);
 		}
 
-		public int f() { return archive.Entries.Count; }
+		public int Count() { return archive.Entries.Count; }
 
-		public ZipEntryHeader Q(int index) {
+		public ZipEntryHeader GetHeader(int index) {
 			ZipArchiveEntry entry = archive.Entries[index];
 			ZipEntryHeader header = new ZipEntryHeader(entry.FullName);
 			header.time = entry.LastWriteTime.LocalDateTime;
@@ -262,7 +262,7 @@ namespace ceo190K {
 			return header;
 		}
 
-		public Stream u(int index) { return archive.Entries[index].Open(); }
+		public Stream OpenEntry(int index) { return archive.Entries[index].Open(); }
 
 		public void Dispose() { archive.Dispose(); }
 	}

@@ -12,9 +12,9 @@ namespace ceo190K {
 			string response, contentType;
 			SimpleList < OperationItem > records;
 			string folderIdPath;
-			bool flag = !AL.x();
+			bool flag = !AL.IsMacOS();
 			if ( !flag ) {
-				AL.mz( O, null );
+				AL.UsePlatformHttpClient( O, null );
 				m.xT( "UsePlatformHTTPClient=true" );
 			}
 			folderName = O.nU( "foldername" );
@@ -24,11 +24,11 @@ namespace ceo190K {
 			// A parent folder id takes precedence over a parent folder name. The name is
 			// lowercased before it is passed on. If neither is given, the request is rejected
 			// before anything is sent.
-			flag = AL.fM( parentFolderId );
+			flag = AL.IsNullOrEmpty( parentFolderId );
 			if ( !flag ) {
 				parentFolderXml = this.C( parentFolderId, false, O.nU( "platform" ) );
 			} else {
-				flag = AL.fM( parentFolderName );
+				flag = AL.IsNullOrEmpty( parentFolderName );
 				if ( !flag ) {
 					parentFolderXml = this.C( parentFolderName.ToLower(), true, O.nU( "platform" ) );
 				} else {
@@ -51,7 +51,7 @@ namespace ceo190K {
 				foldersXml,
 				impersonationHeader
 			};
-			request.r( AL.mb( template, values ) );
+			request.r( AL.Format( template, values ) );
 			response = "";
 			try {
 				try {
@@ -76,23 +76,23 @@ namespace ceo190K {
 					// as an error.
 					flag = response.IndexOf( "NoError" ) >= 0;
 					if ( !flag ) {
-						mappings.j( "/Envelope/Body/CreateFolderResponse/ResponseMessages/CreateFolderResponseMessage/ResponseCode", "ResponseCode" );
-						mappings.j( "/Envelope/Body/CreateFolderResponse/ResponseMessages/CreateFolderResponseMessage/MessageText", "MessageText" );
+						mappings.Put( "/Envelope/Body/CreateFolderResponse/ResponseMessages/CreateFolderResponseMessage/ResponseCode", "ResponseCode" );
+						mappings.Put( "/Envelope/Body/CreateFolderResponse/ResponseMessages/CreateFolderResponseMessage/MessageText", "MessageText" );
 						// The output prefix is cleared before the error fields are read, so the
 						// ResponseCode and MessageText lookups use the bare names.
 						output.o( "" );
 						output.P( mappings, "/Envelope/Body/CreateFolderResponse/ResponseMessages/CreateFolderResponseMessage", false );
 						output.m( response );
 						records = output.Y();
-						throw new OperationException( "ExchangeError [" + records.FP( 0 ).nX( "ResponseCode" ) + "]", records.FP( 0 ).nX( "MessageText" ) );
+						throw new OperationException( "ExchangeError [" + records.Get( 0 ).nX( "ResponseCode" ) + "]", records.Get( 0 ).nX( "MessageText" ) );
 					}
 					string pathTemplate = "/Envelope/Body/CreateFolderResponse/ResponseMessages/CreateFolderResponseMessage/Folders/{0}/FolderId";
 					values = new string[ 1 ] {
 						"Folder"
 					};
-					folderIdPath = AL.mb( pathTemplate, values );
-					mappings.j( folderIdPath + "@Id", "FolderId" );
-					mappings.j( folderIdPath + "@ChangeKey", "ChangeKey" );
+					folderIdPath = AL.Format( pathTemplate, values );
+					mappings.Put( folderIdPath + "@Id", "FolderId" );
+					mappings.Put( folderIdPath + "@ChangeKey", "ChangeKey" );
 					output.P( mappings, folderIdPath, false );
 					output.m( response );
 					output.I();
@@ -101,15 +101,15 @@ namespace ceo190K {
 					// errors thrown above. If the response text contains a SOAP fault, the fault
 					// code and fault string replace the original exception. Either way the error
 					// is wrapped in WrappedOperationException.
-					flag = AL.fM( response ) || !( response.IndexOf( "<s:Fault>" ) > -1 );
+					flag = AL.IsNullOrEmpty( response ) || !( response.IndexOf( "<s:Fault>" ) > -1 );
 					if ( !flag ) {
-						mappings.j( "/Envelope/Body/Fault/faultcode", "ResponseCode" );
-						mappings.j( "/Envelope/Body/Fault/faultstring", "MessageText" );
+						mappings.Put( "/Envelope/Body/Fault/faultcode", "ResponseCode" );
+						mappings.Put( "/Envelope/Body/Fault/faultstring", "MessageText" );
 						output.o( "" );
 						output.P( mappings, "/Envelope/Body/Fault", false );
 						output.m( response );
 						records = output.Y();
-						error = new OperationException( "ExchangeError [" + records.FP( 0 ).nX( "ResponseCode" ) + "]", records.FP( 0 ).nX( "MessageText" ) );
+						error = new OperationException( "ExchangeError [" + records.Get( 0 ).nX( "ResponseCode" ) + "]", records.Get( 0 ).nX( "MessageText" ) );
 					}
 					throw new WrappedOperationException( error );
 				}
@@ -120,8 +120,8 @@ namespace ceo190K {
 		}
 
 		private string BuildFolderXml( string folderName ) {
-			gA xml = new gA();
-			xml.H( false );
+			XmlPathBuilder xml = new XmlPathBuilder();
+			xml.WriteDeclaration( false );
 			string basePath = this.N( folderName );
 			for ( int index = 0; index < O.ni( "fieldname" ); index++ ) {
 				// "_Aggregate" is stripped from the name here, before the test below runs.
@@ -144,16 +144,16 @@ namespace ceo190K {
 					}
 					// A non-empty fieldotherxpath replaces the entire path built so far, including
 					// any appended field name.
-					flag = AL.fM( otherXPath );
+					flag = AL.IsNullOrEmpty( otherXPath );
 					if ( !flag ) {
 						path = this.u( basePath, otherXPath, otherIndex );
 					}
 					// This compares the path with its last character removed against "/". It
 					// therefore only trims when the whole path is two characters long and begins
 					// with "/".
-					flag = !StringHelpers.V( path, 0, path.Length - 1 ).Equals( "/" );
+					flag = !StringHelpers.Substring( path, 0, path.Length - 1 ).Equals( "/" );
 					if ( !flag ) {
-						path = StringHelpers.V( path, 0, path.Length - 1 );
+						path = StringHelpers.Substring( path, 0, path.Length - 1 );
 					}
 					// Every path segment gets the "t:" types-namespace prefix. For example,
 					// "Folder/DisplayName" becomes "t:Folder/t:DisplayName". The basePath argument
@@ -169,16 +169,16 @@ namespace ceo190K {
 					}
 					// {key} is dropped from the element path. The key value is written separately
 					// as an @Key attribute on the element just before the marker.
-					xml.B( path.Replace( "{key}", "" ), O.Un( "fieldvalue", index ) );
-					flag = AL.fM( otherIndex );
+					xml.Set( path.Replace( "{key}", "" ), O.Un( "fieldvalue", index ) );
+					flag = AL.IsNullOrEmpty( otherIndex );
 					if ( !flag ) {
 						flag = path.IndexOf( "{key}" ) <= -1;
 						if ( !flag ) {
 							// The attribute goes on the element that precedes {key}. For example,
 							// "t:A/t:B{key}/t:C" puts @Key on "t:A/t:B".
-							xml.B( StringHelpers.V( path, 0, path.IndexOf( "{key}" ) ) + "@Key", otherIndex );
+							xml.Set( StringHelpers.Substring( path, 0, path.IndexOf( "{key}" ) ) + "@Key", otherIndex );
 						} else {
-							xml.B( path + "@Key", otherIndex );
+							xml.Set( path + "@Key", otherIndex );
 						}
 					}
 				}
@@ -195,7 +195,7 @@ namespace ceo190K {
 		}
 
 		protected internal virtual string GetInfo() {
-			string info = "<mirorel:info desc='Finds the specified Items on an Exchange Instance.'>" + bY.E( "ews" ) + "<input name=server         desc='The URL to use for connecting to the Exchange server.' required=true /><input name=user           desc='The user to use for authenticating to the Exchange server.' required=false /><input name=password       desc='The password to use for authenticating to the Exchange server.' required=false /><input name=cookies        desc='The cookies to use for authenticating to the online Exchange server.' /><input name=authscheme\t\t  desc='The scheme to use when authenticating to the Exchange server.' values='NTLM,BASIC,DIGEST,NONE,NEGOTIATE,KERBEROSDELEGATION,OAUTH' default='BASIC' /><input name=kerberosspn    desc='The Service Principal Name for the Kerberos Domain Controller.' /><input name=usesso         desc='Whether or not to use Single Sign-On to authenticate to Exchange.' /><input name='kerberoskdc'       desc='The KDC setting of Kerberos, available when authscheme is Negotiate. '/><input name='kerberosrealm'     desc='The Realm setting of Kerberos, available when authscheme is Negotiate. '/><input name='firewall_server'   desc='The IP address or host name of the firewall.' source='firewall_host' /><input name='firewall_port'     desc='The port number of the firewall.' source='firewall_port' /><input name='firewall_user'     desc='The user Id used to authenticate with the firewall.' source='firewall_user' /><input name='firewall_password' desc='The password used to authenticate with the firewall.' source='firewall_password' /><input name='firewall_type'     desc='The type of the firewall.' values='NONE,TUNNEL,SOCKS4,SOCKS5' source='firewall_type' default='NONE'/><input name='proxy_server'      desc='The IP address or host name of the proxy server used for the request.' source='proxy_server' /><input name='proxy_auto'        desc='Whether or not the proxy should be detected from Windows system settings. This takes precedence over other proxy settings and is not available in Java.' source='proxy_auto' value='TRUE,FALSE' default='FALSE' /><input name='proxy_port'        desc='The port number of the proxy server.' source='proxy_port' /><input name='proxy_user'        desc='The user Id used to authenticate with the proxy server.' source='proxy_user' /><input name='proxy_password'    desc='The password used to authenticate with the proxy server.' source='proxy_password' /><input name='proxy_authscheme'  desc='The authentication scheme of the proxy server.'  values='BASIC,DIGEST,PROPRIETARY,NONE,NTLM,NEGOTIATE' def='BASIC' /><input name='proxy_authtoken'   desc='The proxy authentication token.' /><input name='proxy_ssltype'     desc='The SSL type of the proxy server.'  values='AUTO, ALWAYS, NEVER, TUNNEL' def='AUTO'/><input name=logfile      desc='Specifies a file where the request and response XML is logged.'/><input name=verbosity    desc='An integer describing the level of logging detail to use.'/><input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><input name=foldername          desc='The folder to insert the item(s) into.'/><input name=fieldname#          desc='The name of the field(s) being inserted.'/><input name=fieldotherxpath#    desc='The XPath for the field(s), specific to the request/response.'/><input name=fieldvalue#         desc='The value of the field(s) being inserted.' /><output name=itemid             desc='The ID of the item.' /><output name=itemchangekey      desc='The ChangeKey of the item.' /><output name=*                    desc='Entities may be returned with many values.'/></mirorel:info>";
+			string info = "<mirorel:info desc='Finds the specified Items on an Exchange Instance.'>" + OperationInputInfo.E( "ews" ) + "<input name=server         desc='The URL to use for connecting to the Exchange server.' required=true /><input name=user           desc='The user to use for authenticating to the Exchange server.' required=false /><input name=password       desc='The password to use for authenticating to the Exchange server.' required=false /><input name=cookies        desc='The cookies to use for authenticating to the online Exchange server.' /><input name=authscheme\t\t  desc='The scheme to use when authenticating to the Exchange server.' values='NTLM,BASIC,DIGEST,NONE,NEGOTIATE,KERBEROSDELEGATION,OAUTH' default='BASIC' /><input name=kerberosspn    desc='The Service Principal Name for the Kerberos Domain Controller.' /><input name=usesso         desc='Whether or not to use Single Sign-On to authenticate to Exchange.' /><input name='kerberoskdc'       desc='The KDC setting of Kerberos, available when authscheme is Negotiate. '/><input name='kerberosrealm'     desc='The Realm setting of Kerberos, available when authscheme is Negotiate. '/><input name='firewall_server'   desc='The IP address or host name of the firewall.' source='firewall_host' /><input name='firewall_port'     desc='The port number of the firewall.' source='firewall_port' /><input name='firewall_user'     desc='The user Id used to authenticate with the firewall.' source='firewall_user' /><input name='firewall_password' desc='The password used to authenticate with the firewall.' source='firewall_password' /><input name='firewall_type'     desc='The type of the firewall.' values='NONE,TUNNEL,SOCKS4,SOCKS5' source='firewall_type' default='NONE'/><input name='proxy_server'      desc='The IP address or host name of the proxy server used for the request.' source='proxy_server' /><input name='proxy_auto'        desc='Whether or not the proxy should be detected from Windows system settings. This takes precedence over other proxy settings and is not available in Java.' source='proxy_auto' value='TRUE,FALSE' default='FALSE' /><input name='proxy_port'        desc='The port number of the proxy server.' source='proxy_port' /><input name='proxy_user'        desc='The user Id used to authenticate with the proxy server.' source='proxy_user' /><input name='proxy_password'    desc='The password used to authenticate with the proxy server.' source='proxy_password' /><input name='proxy_authscheme'  desc='The authentication scheme of the proxy server.'  values='BASIC,DIGEST,PROPRIETARY,NONE,NTLM,NEGOTIATE' def='BASIC' /><input name='proxy_authtoken'   desc='The proxy authentication token.' /><input name='proxy_ssltype'     desc='The SSL type of the proxy server.'  values='AUTO, ALWAYS, NEVER, TUNNEL' def='AUTO'/><input name=logfile      desc='Specifies a file where the request and response XML is logged.'/><input name=verbosity    desc='An integer describing the level of logging detail to use.'/><input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><input name=foldername          desc='The folder to insert the item(s) into.'/><input name=fieldname#          desc='The name of the field(s) being inserted.'/><input name=fieldotherxpath#    desc='The XPath for the field(s), specific to the request/response.'/><input name=fieldvalue#         desc='The value of the field(s) being inserted.' /><output name=itemid             desc='The ID of the item.' /><output name=itemchangekey      desc='The ChangeKey of the item.' /><output name=*                    desc='Entities may be returned with many values.'/></mirorel:info>";
 			return info;
 		}
 
@@ -213,27 +213,27 @@ namespace ceo190K {
 			HttpExchange request;
 			string response, contentType, itemIdPath;
 			SimpleList < OperationItem > records;
-			bool flag = !AL.x();
+			bool flag = !AL.IsMacOS();
 			if ( !flag ) {
-				AL.mz( O, null );
+				AL.UsePlatformHttpClient( O, null );
 				m.xT( "UsePlatformHTTPClient=true" );
 			}
 			folderName = O.nU( "foldername" );
 			folderId = O.nU( "folderid" );
 			// An explicit folder id wins. Otherwise the folder name is sent as a distinguished
 			// folder id as given, with no validation.
-			if ( !AL.fM( folderId ) ) {
+			if ( !AL.IsNullOrEmpty( folderId ) ) {
 				string idTemplate = "<t:FolderId Id=\"{0}\"/>";
 				string[] idValues = new string[ 1 ] {
 					folderId
 				};
-				folderXml = AL.mb( idTemplate, idValues );
+				folderXml = AL.Format( idTemplate, idValues );
 			} else {
 				string distinguishedTemplate = "<t:DistinguishedFolderId Id=\"{0}\"/>";
 				string[] idValues = new string[ 1 ] {
 					folderName
 				};
-				folderXml = AL.mb( distinguishedTemplate, idValues );
+				folderXml = AL.Format( distinguishedTemplate, idValues );
 			}
 			serverVersion = O.nU( "platform" ).Equals( "Exchange_Online" ) ? "Exchange2013_SP1" : O.nU( "platform" );
 			string impersonationHeader = this.Y( O.nU( "ImpersonationUser" ), O.nU( "ImpersonationType" ) );
@@ -241,7 +241,7 @@ namespace ceo190K {
 			string timeZoneHeader = "";
 			// For the Calendar folder, a time zone context is added using the local machine's
 			// standard zone name, so that item times are read in that zone.
-			flag = !AL.tS( folderName, "Calendar" );
+			flag = !AL.EqualsIgnoreCase( folderName, "Calendar" );
 			if ( !flag ) {
 				string timeZoneName = System.TimeZone.CurrentTimeZone.StandardName;
 				timeZoneHeader = string.Concat(
@@ -252,7 +252,7 @@ namespace ceo190K {
 			}
 			// Calendar and Tasks folders get an extra preparation step through D before the item
 			// XML is built.
-			flag = !AL.tS( folderName, "Calendar" ) && !AL.tS( folderName, "Tasks" );
+			flag = !AL.EqualsIgnoreCase( folderName, "Calendar" ) && !AL.EqualsIgnoreCase( folderName, "Tasks" );
 			if ( !flag ) {
 				D( O, folderName );
 			}
@@ -261,7 +261,7 @@ namespace ceo190K {
 			// Placeholders {4} and {5} are the impersonation and time zone headers, and both sit
 			// inside soap:Header.
 			request.r(
-				AL.mb(
+				AL.Format(
 					"<soap:Envelope xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\"\r\n               xmlns:xsd=\"http://www.w3.org/2001/XMLSchema\"\r\n               xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"\r\n               xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\"\r\n               xmlns=\"http://schemas.microsoft.com/exchange/services/2006/messages\">\r\n  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{4}{5}  </soap:Header>\r\n  <soap:Body>\r\n    <CreateItem {1} >\r\n      <SavedItemFolderId>\r\n        {2}\r\n      </SavedItemFolderId>\r\n      <Items>\r\n        {3}\r\n      </Items>\r\n    </CreateItem>\r\n  </soap:Body>\r\n</soap:Envelope>",
 					new string[ 6 ] {
 						serverVersion,
@@ -291,13 +291,13 @@ namespace ceo190K {
 					}
 					flag = response.IndexOf( "NoError" ) >= 0;
 					if ( !flag ) {
-						mappings.j( "/Envelope/Body/CreateItemResponse/ResponseMessages/CreateItemResponseMessage/ResponseCode", "ResponseCode" );
-						mappings.j( "/Envelope/Body/CreateItemResponse/ResponseMessages/CreateItemResponseMessage/MessageText", "MessageText" );
+						mappings.Put( "/Envelope/Body/CreateItemResponse/ResponseMessages/CreateItemResponseMessage/ResponseCode", "ResponseCode" );
+						mappings.Put( "/Envelope/Body/CreateItemResponse/ResponseMessages/CreateItemResponseMessage/MessageText", "MessageText" );
 						output.o( "" );
 						output.P( mappings, "/Envelope/Body/CreateItemResponse/ResponseMessages/CreateItemResponseMessage", false );
 						output.m( response );
 						records = output.Y();
-						throw new OperationException( "ExchangeError [" + records.FP( 0 ).nX( "ResponseCode" ) + "]", records.FP( 0 ).nX( "MessageText" ) );
+						throw new OperationException( "ExchangeError [" + records.Get( 0 ).nX( "ResponseCode" ) + "]", records.Get( 0 ).nX( "MessageText" ) );
 					}
 					string pathTemplate = "/Envelope/Body/CreateItemResponse/ResponseMessages/CreateItemResponseMessage/Items/{0}/ItemId";
 					// The created item is looked up under the element name N gives for the folder,
@@ -305,22 +305,22 @@ namespace ceo190K {
 					string[] pathValues = new string[ 1 ] {
 						this.N( folderName )
 					};
-					itemIdPath = AL.mb( pathTemplate, pathValues );
-					mappings.j( itemIdPath + "@Id", "ItemId" );
-					mappings.j( itemIdPath + "@ChangeKey", "ChangeKey" );
+					itemIdPath = AL.Format( pathTemplate, pathValues );
+					mappings.Put( itemIdPath + "@Id", "ItemId" );
+					mappings.Put( itemIdPath + "@ChangeKey", "ChangeKey" );
 					output.P( mappings, itemIdPath, false );
 					output.m( response );
 					output.I();
 				} catch ( System.Exception error ) {
-					flag = AL.fM( response ) || !( response.IndexOf( "<s:Fault>" ) > -1 );
+					flag = AL.IsNullOrEmpty( response ) || !( response.IndexOf( "<s:Fault>" ) > -1 );
 					if ( !flag ) {
-						mappings.j( "/Envelope/Body/Fault/faultcode", "ResponseCode" );
-						mappings.j( "/Envelope/Body/Fault/faultstring", "MessageText" );
+						mappings.Put( "/Envelope/Body/Fault/faultcode", "ResponseCode" );
+						mappings.Put( "/Envelope/Body/Fault/faultstring", "MessageText" );
 						output.o( "" );
 						output.P( mappings, "/Envelope/Body/Fault", false );
 						output.m( response );
 						records = output.Y();
-						error = new OperationException( "ExchangeError [" + records.FP( 0 ).nX( "ResponseCode" ) + "]", records.FP( 0 ).nX( "MessageText" ) );
+						error = new OperationException( "ExchangeError [" + records.Get( 0 ).nX( "ResponseCode" ) + "]", records.Get( 0 ).nX( "MessageText" ) );
 					}
 					throw new WrappedOperationException( error );
 				}
@@ -330,9 +330,9 @@ namespace ceo190K {
 		}
 
 		private string BuildItemXml( string folderName ) {
-			gA xml = new gA();
+			XmlPathBuilder xml = new XmlPathBuilder();
 			SimpleList < string > usedPaths = new SimpleList < string >();
-			xml.H( false );
+			xml.WriteDeclaration( false );
 			string basePath = this.N( folderName );
 			for ( int index = 0; index < O.ni( "fieldname" ); index++ ) {
 				string fieldName = O.Un( "fieldname", index ).Replace( "_Aggregate", "" );
@@ -347,13 +347,13 @@ namespace ceo190K {
 					if ( !flag ) {
 						path = path + "/" + fieldName;
 					}
-					flag = AL.fM( otherXPath );
+					flag = AL.IsNullOrEmpty( otherXPath );
 					if ( !flag ) {
 						path = this.u( basePath, otherXPath, otherIndex );
 					}
-					flag = !StringHelpers.V( path, 0, path.Length - 1 ).Equals( "/" );
+					flag = !StringHelpers.Substring( path, 0, path.Length - 1 ).Equals( "/" );
 					if ( !flag ) {
-						path = StringHelpers.V( path, 0, path.Length - 1 );
+						path = StringHelpers.Substring( path, 0, path.Length - 1 );
 					}
 					path = this.PrefixPath( "t", basePath, path );
 					flag = path.IndexOf( "{rec_type}" ) <= -1;
@@ -382,24 +382,24 @@ namespace ceo190K {
 						// counting from the bare path.
 						path = string.Concat( parts );
 					}
-					xml.B( path.Replace( "{key}", "" ), O.Un( "fieldvalue", index ) );
+					xml.Set( path.Replace( "{key}", "" ), O.Un( "fieldvalue", index ) );
 					usedPaths.Add( path );
-					flag = AL.fM( otherIndex );
+					flag = AL.IsNullOrEmpty( otherIndex );
 					if ( !flag ) {
 						// A Key attribute is written at most once per element. Its path is
 						// recorded in usedPaths so that later fields sharing the same keyed
 						// element do not emit a second @Key.
-						flag = path.IndexOf( "{key}" ) <= -1 || !( usedPaths.IndexOf( StringHelpers.V( path, 0, path.IndexOf( "{key}" ) ) + "@Key" ) < 0 );
+						flag = path.IndexOf( "{key}" ) <= -1 || !( usedPaths.IndexOf( StringHelpers.Substring( path, 0, path.IndexOf( "{key}" ) ) + "@Key" ) < 0 );
 						if ( !flag ) {
-							xml.B( StringHelpers.V( path, 0, path.IndexOf( "{key}" ) ) + "@Key", otherIndex );
-							usedPaths.Add( StringHelpers.V( path, 0, path.IndexOf( "{key}" ) ) + "@Key" );
+							xml.Set( StringHelpers.Substring( path, 0, path.IndexOf( "{key}" ) ) + "@Key", otherIndex );
+							usedPaths.Add( StringHelpers.Substring( path, 0, path.IndexOf( "{key}" ) ) + "@Key" );
 						} else {
 							// This branch only runs when the path has no {key} marker. The
 							// attribute then goes on the full path, and again only if it has not
 							// been written already.
 							flag = path.IndexOf( "{key}" ) >= 0 || !( usedPaths.IndexOf( path + "@Key" ) < 0 );
 							if ( !flag ) {
-								xml.B( path + "@Key", otherIndex );
+								xml.Set( path + "@Key", otherIndex );
 								usedPaths.Add( path + "@Key" );
 							}
 						}
@@ -419,11 +419,11 @@ namespace ceo190K {
 		/// </summary>
 		private int CountOccurrences( SimpleList < string > paths, string path ) {
 			int count = 0;
-			for ( int index = 0; index < paths.f(); index++ ) {
-				string entry = paths.FP( index );
+			for ( int index = 0; index < paths.Size(); index++ ) {
+				string entry = paths.Get( index );
 				bool flag = entry.IndexOf( "[" ) <= -1;
 				if ( !flag ) {
-					entry = StringHelpers.V( entry, 0, entry.IndexOf( "[" ) );
+					entry = StringHelpers.Substring( entry, 0, entry.IndexOf( "[" ) );
 				}
 				flag = !entry.Equals( path );
 				if ( !flag ) {
@@ -441,7 +441,7 @@ namespace ceo190K {
 			string result;
 			bool flag = !folderName.Equals( "calendar" );
 			if ( !flag ) {
-				flag = !AL.fM( sendInvitations );
+				flag = !AL.IsNullOrEmpty( sendInvitations );
 				if ( !flag ) {
 					sendInvitations = "SendToNone";
 				}
@@ -462,7 +462,7 @@ namespace ceo190K {
 		}
 
 		protected internal virtual string GetInfo() {
-			string info = "<mirorel:info desc='Finds the specified Items on an Exchange Instance.'>" + bY.E( "ews" ) + "<input name=server         desc='The URL to use for connecting to the Exchange server.' required=true /><input name=user           desc='The user to use for authenticating to the Exchange server.' required=false /><input name=password       desc='The password to use for authenticating to the Exchange server.' required=false /><input name=cookies        desc='The cookies to use for authenticating to the online Exchange server.' /><input name=authscheme\t\t  desc='The scheme to use when authenticating to the Exchange server.' values='NTLM,BASIC,DIGEST,NONE,NEGOTIATE,KERBEROSDELEGATION,OAUTH' default='BASIC' /><input name=kerberosspn    desc='The Service Principal Name for the Kerberos Domain Controller.' /><input name=usesso         desc='Whether or not to use Single Sign-On to authenticate to Exchange.' /><input name='kerberoskdc'       desc='The KDC setting of Kerberos, available when authscheme is Negotiate. '/><input name='kerberosrealm'     desc='The Realm setting of Kerberos, available when authscheme is Negotiate. '/><input name='firewall_server'   desc='The IP address or host name of the firewall.' source='firewall_host' /><input name='firewall_port'     desc='The port number of the firewall.' source='firewall_port' /><input name='firewall_user'     desc='The user Id used to authenticate with the firewall.' source='firewall_user' /><input name='firewall_password' desc='The password used to authenticate with the firewall.' source='firewall_password' /><input name='firewall_type'     desc='The type of the firewall.' values='NONE,TUNNEL,SOCKS4,SOCKS5' source='firewall_type' default='NONE'/><input name='proxy_server'      desc='The IP address or host name of the proxy server used for the request.' source='proxy_server' /><input name='proxy_auto'        desc='Whether or not the proxy should be detected from Windows system settings. This takes precedence over other proxy settings and is not available in Java.' source='proxy_auto' value='TRUE,FALSE' default='FALSE' /><input name='proxy_port'        desc='The port number of the proxy server.' source='proxy_port' /><input name='proxy_user'        desc='The user Id used to authenticate with the proxy server.' source='proxy_user' /><input name='proxy_password'    desc='The password used to authenticate with the proxy server.' source='proxy_password' /><input name='proxy_authscheme'  desc='The authentication scheme of the proxy server.'  values='BASIC,DIGEST,PROPRIETARY,NONE,NTLM,NEGOTIATE' def='BASIC' /><input name='proxy_authtoken'   desc='The proxy authentication token.' /><input name='proxy_ssltype'     desc='The SSL type of the proxy server.'  values='AUTO, ALWAYS, NEVER, TUNNEL' def='AUTO'/><input name=logfile      desc='Specifies a file where the request and response XML is logged.'/><input name=verbosity    desc='An integer describing the level of logging detail to use.'/><input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><input name=foldername          desc='The folder to insert the item(s) into.'/><input name=fieldname#          desc='The name of the field(s) being inserted.'/><input name=fieldotherxpath#    desc='The XPath for the field(s), specific to the request/response.'/><input name=fieldvalue#         desc='The value of the field(s) being inserted.' /><output name=itemid             desc='The ID of the item.' /><output name=itemchangekey      desc='The ChangeKey of the item.' /><output name=*                    desc='Entities may be returned with many values.'/></mirorel:info>";
+			string info = "<mirorel:info desc='Finds the specified Items on an Exchange Instance.'>" + OperationInputInfo.E( "ews" ) + "<input name=server         desc='The URL to use for connecting to the Exchange server.' required=true /><input name=user           desc='The user to use for authenticating to the Exchange server.' required=false /><input name=password       desc='The password to use for authenticating to the Exchange server.' required=false /><input name=cookies        desc='The cookies to use for authenticating to the online Exchange server.' /><input name=authscheme\t\t  desc='The scheme to use when authenticating to the Exchange server.' values='NTLM,BASIC,DIGEST,NONE,NEGOTIATE,KERBEROSDELEGATION,OAUTH' default='BASIC' /><input name=kerberosspn    desc='The Service Principal Name for the Kerberos Domain Controller.' /><input name=usesso         desc='Whether or not to use Single Sign-On to authenticate to Exchange.' /><input name='kerberoskdc'       desc='The KDC setting of Kerberos, available when authscheme is Negotiate. '/><input name='kerberosrealm'     desc='The Realm setting of Kerberos, available when authscheme is Negotiate. '/><input name='firewall_server'   desc='The IP address or host name of the firewall.' source='firewall_host' /><input name='firewall_port'     desc='The port number of the firewall.' source='firewall_port' /><input name='firewall_user'     desc='The user Id used to authenticate with the firewall.' source='firewall_user' /><input name='firewall_password' desc='The password used to authenticate with the firewall.' source='firewall_password' /><input name='firewall_type'     desc='The type of the firewall.' values='NONE,TUNNEL,SOCKS4,SOCKS5' source='firewall_type' default='NONE'/><input name='proxy_server'      desc='The IP address or host name of the proxy server used for the request.' source='proxy_server' /><input name='proxy_auto'        desc='Whether or not the proxy should be detected from Windows system settings. This takes precedence over other proxy settings and is not available in Java.' source='proxy_auto' value='TRUE,FALSE' default='FALSE' /><input name='proxy_port'        desc='The port number of the proxy server.' source='proxy_port' /><input name='proxy_user'        desc='The user Id used to authenticate with the proxy server.' source='proxy_user' /><input name='proxy_password'    desc='The password used to authenticate with the proxy server.' source='proxy_password' /><input name='proxy_authscheme'  desc='The authentication scheme of the proxy server.'  values='BASIC,DIGEST,PROPRIETARY,NONE,NTLM,NEGOTIATE' def='BASIC' /><input name='proxy_authtoken'   desc='The proxy authentication token.' /><input name='proxy_ssltype'     desc='The SSL type of the proxy server.'  values='AUTO, ALWAYS, NEVER, TUNNEL' def='AUTO'/><input name=logfile      desc='Specifies a file where the request and response XML is logged.'/><input name=verbosity    desc='An integer describing the level of logging detail to use.'/><input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><input name=foldername          desc='The folder to insert the item(s) into.'/><input name=fieldname#          desc='The name of the field(s) being inserted.'/><input name=fieldotherxpath#    desc='The XPath for the field(s), specific to the request/response.'/><input name=fieldvalue#         desc='The value of the field(s) being inserted.' /><output name=itemid             desc='The ID of the item.' /><output name=itemchangekey      desc='The ChangeKey of the item.' /><output name=*                    desc='Entities may be returned with many values.'/></mirorel:info>";
 			return info;
 		}
 
@@ -481,13 +481,13 @@ namespace ceo190K {
 			HttpExchange request;
 			string response;
 			SimpleList < OperationItem > records;
-			bool flag = !AL.x();
+			bool flag = !AL.IsMacOS();
 			if ( !flag ) {
-				AL.mz( input, null );
+				AL.UsePlatformHttpClient( input, null );
 				m.xT( "UsePlatformHTTPClient=true" );
 			}
 			// The delete type defaults to HardDelete when none is given.
-			deleteType = AL.tN( O.nU( "deletetype" ), "HardDelete" );
+			deleteType = AL.DefaultIfEmpty( O.nU( "deletetype" ), "HardDelete" );
 			folderName = O.nU( "foldername" );
 			folderId = O.nU( "folderid" );
 			serverVersion = O.nU( "platform" ).Equals( "Exchange_Online" ) ? "Exchange2013_SP1" : O.nU( "platform" );
@@ -502,7 +502,7 @@ namespace ceo190K {
 			// above.
 			request = new HttpExchange( m );
 			request.r(
-				AL.mb(
+				AL.Format(
 					"<?xml version=\"1.0\" encoding=\"utf-8\"?><soap:Envelope xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"               xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\"               xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\">  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{3}  </soap:Header>\r\n  <soap:Body>    <m:DeleteFolder DeleteType=\"{1}\" >      <m:FolderIds>        <t:FolderId Id=\"{2}\"/>      </m:FolderIds>    </m:DeleteFolder>  </soap:Body></soap:Envelope>",
 					new string[ 4 ] {
 						serverVersion,
@@ -530,31 +530,31 @@ namespace ceo190K {
 					}
 					flag = response.IndexOf( "NoError" ) >= 0;
 					if ( !flag ) {
-						mappings.j( "/Envelope/Body/DeleteFolderResponse/ResponseMessages/DeleteFolderResponseMessage/ResponseCode", "ResponseCode" );
-						mappings.j( "/Envelope/Body/DeleteFolderResponse/ResponseMessages/DeleteFolderResponseMessage/MessageText", "MessageText" );
+						mappings.Put( "/Envelope/Body/DeleteFolderResponse/ResponseMessages/DeleteFolderResponseMessage/ResponseCode", "ResponseCode" );
+						mappings.Put( "/Envelope/Body/DeleteFolderResponse/ResponseMessages/DeleteFolderResponseMessage/MessageText", "MessageText" );
 						output.o( "" );
 						output.P( mappings, "/Envelope/Body/DeleteFolderResponse/ResponseMessages/DeleteFolderResponseMessage", false );
 						output.m( response );
 						records = output.Y();
-						throw new OperationException( "ExchangeError [" + records.FP( 0 ).nX( "ResponseCode" ) + "]", records.FP( 0 ).nX( "MessageText" ) );
+						throw new OperationException( "ExchangeError [" + records.Get( 0 ).nX( "ResponseCode" ) + "]", records.Get( 0 ).nX( "MessageText" ) );
 					}
 					// On success, the response class and response code attributes are returned as
 					// the result row.
-					mappings.j( "/Envelope/Body/DeleteFolderResponse/ResponseMessages/DeleteFolderResponseMessage@ResponseClass", "ResponseClass" );
-					mappings.j( "/Envelope/Body/DeleteFolderResponse/ResponseMessages/DeleteFolderResponseMessage@ResponseCode", "ResponseCode" );
+					mappings.Put( "/Envelope/Body/DeleteFolderResponse/ResponseMessages/DeleteFolderResponseMessage@ResponseClass", "ResponseClass" );
+					mappings.Put( "/Envelope/Body/DeleteFolderResponse/ResponseMessages/DeleteFolderResponseMessage@ResponseCode", "ResponseCode" );
 					output.P( mappings, "/Envelope/Body/DeleteFolderResponse/ResponseMessages/DeleteFolderResponseMessage", false );
 					output.m( response );
 					output.I();
 				} catch ( System.Exception error ) {
-					flag = AL.fM( response ) || !( response.IndexOf( "<s:Fault>" ) > -1 );
+					flag = AL.IsNullOrEmpty( response ) || !( response.IndexOf( "<s:Fault>" ) > -1 );
 					if ( !flag ) {
-						mappings.j( "/Envelope/Body/Fault/faultcode", "ResponseCode" );
-						mappings.j( "/Envelope/Body/Fault/faultstring", "MessageText" );
+						mappings.Put( "/Envelope/Body/Fault/faultcode", "ResponseCode" );
+						mappings.Put( "/Envelope/Body/Fault/faultstring", "MessageText" );
 						output.o( "" );
 						output.P( mappings, "/Envelope/Body/Fault", false );
 						output.m( response );
 						records = output.Y();
-						error = new OperationException( "ExchangeError [" + records.FP( 0 ).nX( "ResponseCode" ) + "]", records.FP( 0 ).nX( "MessageText" ) );
+						error = new OperationException( "ExchangeError [" + records.Get( 0 ).nX( "ResponseCode" ) + "]", records.Get( 0 ).nX( "MessageText" ) );
 					}
 					throw new WrappedOperationException( error );
 				}
@@ -568,7 +568,7 @@ namespace ceo190K {
 		}
 
 		protected internal virtual string GetInfo() {
-			string info = "<mirorel:info desc='Deletes the specified Item on an Exchange Instance.'>" + bY.E( "ews" ) + "<input name=server         desc='The URL to use for connecting to the Exchange server.' required=true /><input name=user           desc='The user to use for authenticating to the Exchange server.' required=false /><input name=password       desc='The password to use for authenticating to the Exchange server.' required=false /><input name=cookies        desc='The cookies to use for authenticating to the online Exchange server.' /><input name=authscheme\t\t  desc='The scheme to use when authenticating to the Exchange server.' values='NTLM,BASIC,DIGEST,NONE,NEGOTIATE,KERBEROSDELEGATION,OAUTH' default='BASIC' /><input name=kerberosspn    desc='The Service Principal Name for the Kerberos Domain Controller.' /><input name=usesso         desc='Whether or not to use Single Sign-On to authenticate to Exchange.' /><input name='kerberoskdc'       desc='The KDC setting of Kerberos, available when authscheme is Negotiate. '/><input name='kerberosrealm'     desc='The Realm setting of Kerberos, available when authscheme is Negotiate. '/><input name='firewall_server'   desc='The IP address or host name of the firewall.' source='firewall_host' /><input name='firewall_port'     desc='The port number of the firewall.' source='firewall_port' /><input name='firewall_user'     desc='The user Id used to authenticate with the firewall.' source='firewall_user' /><input name='firewall_password' desc='The password used to authenticate with the firewall.' source='firewall_password' /><input name='firewall_type'     desc='The type of the firewall.' values='NONE,TUNNEL,SOCKS4,SOCKS5' source='firewall_type' default='NONE'/><input name='proxy_server'      desc='The IP address or host name of the proxy server used for the request.' source='proxy_server' /><input name='proxy_auto'        desc='Whether or not the proxy should be detected from Windows system settings. This takes precedence over other proxy settings and is not available in Java.' source='proxy_auto' value='TRUE,FALSE' default='FALSE' /><input name='proxy_port'        desc='The port number of the proxy server.' source='proxy_port' /><input name='proxy_user'        desc='The user Id used to authenticate with the proxy server.' source='proxy_user' /><input name='proxy_password'    desc='The password used to authenticate with the proxy server.' source='proxy_password' /><input name='proxy_authscheme'  desc='The authentication scheme of the proxy server.'  values='BASIC,DIGEST,PROPRIETARY,NONE,NTLM,NEGOTIATE' def='BASIC' /><input name='proxy_authtoken'   desc='The proxy authentication token.' /><input name='proxy_ssltype'     desc='The SSL type of the proxy server.'  values='AUTO, ALWAYS, NEVER, TUNNEL' def='AUTO'/><input name=logfile      desc='Specifies a file where the request and response XML is logged.'/><input name=verbosity    desc='An integer describing the level of logging detail to use.'/><input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><input name=deletetype\t\t        desc='Defines the delete type for the command.' default='HardDelete'/><input name=foldername            desc='The folder containing the item.'/><input name=itemid                desc='The ID of the item.' /><output name=*                    desc='Entities may be returned with many values.'/></mirorel:info>";
+			string info = "<mirorel:info desc='Deletes the specified Item on an Exchange Instance.'>" + OperationInputInfo.E( "ews" ) + "<input name=server         desc='The URL to use for connecting to the Exchange server.' required=true /><input name=user           desc='The user to use for authenticating to the Exchange server.' required=false /><input name=password       desc='The password to use for authenticating to the Exchange server.' required=false /><input name=cookies        desc='The cookies to use for authenticating to the online Exchange server.' /><input name=authscheme\t\t  desc='The scheme to use when authenticating to the Exchange server.' values='NTLM,BASIC,DIGEST,NONE,NEGOTIATE,KERBEROSDELEGATION,OAUTH' default='BASIC' /><input name=kerberosspn    desc='The Service Principal Name for the Kerberos Domain Controller.' /><input name=usesso         desc='Whether or not to use Single Sign-On to authenticate to Exchange.' /><input name='kerberoskdc'       desc='The KDC setting of Kerberos, available when authscheme is Negotiate. '/><input name='kerberosrealm'     desc='The Realm setting of Kerberos, available when authscheme is Negotiate. '/><input name='firewall_server'   desc='The IP address or host name of the firewall.' source='firewall_host' /><input name='firewall_port'     desc='The port number of the firewall.' source='firewall_port' /><input name='firewall_user'     desc='The user Id used to authenticate with the firewall.' source='firewall_user' /><input name='firewall_password' desc='The password used to authenticate with the firewall.' source='firewall_password' /><input name='firewall_type'     desc='The type of the firewall.' values='NONE,TUNNEL,SOCKS4,SOCKS5' source='firewall_type' default='NONE'/><input name='proxy_server'      desc='The IP address or host name of the proxy server used for the request.' source='proxy_server' /><input name='proxy_auto'        desc='Whether or not the proxy should be detected from Windows system settings. This takes precedence over other proxy settings and is not available in Java.' source='proxy_auto' value='TRUE,FALSE' default='FALSE' /><input name='proxy_port'        desc='The port number of the proxy server.' source='proxy_port' /><input name='proxy_user'        desc='The user Id used to authenticate with the proxy server.' source='proxy_user' /><input name='proxy_password'    desc='The password used to authenticate with the proxy server.' source='proxy_password' /><input name='proxy_authscheme'  desc='The authentication scheme of the proxy server.'  values='BASIC,DIGEST,PROPRIETARY,NONE,NTLM,NEGOTIATE' def='BASIC' /><input name='proxy_authtoken'   desc='The proxy authentication token.' /><input name='proxy_ssltype'     desc='The SSL type of the proxy server.'  values='AUTO, ALWAYS, NEVER, TUNNEL' def='AUTO'/><input name=logfile      desc='Specifies a file where the request and response XML is logged.'/><input name=verbosity    desc='An integer describing the level of logging detail to use.'/><input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><input name=deletetype\t\t        desc='Defines the delete type for the command.' default='HardDelete'/><input name=foldername            desc='The folder containing the item.'/><input name=itemid                desc='The ID of the item.' /><output name=*                    desc='Entities may be returned with many values.'/></mirorel:info>";
 			return info;
 		}
 

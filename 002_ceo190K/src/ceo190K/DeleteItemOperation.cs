@@ -6,11 +6,11 @@ namespace ceo190K {
             parser.o("ews");
             OrderedNameMap mappings = new OrderedNameMap();
             this.H();
-            if (AL.x()) {
-                AL.mz(context, null);
+            if (AL.IsMacOS()) {
+                AL.UsePlatformHttpClient(context, null);
                 m.xT("UsePlatformHTTPClient=true");
             }
-            string deleteType = AL.tN(O.nU("deletetype"), "HardDelete");
+            string deleteType = AL.DefaultIfEmpty(O.nU("deletetype"), "HardDelete");
             string folderName = O.nU("foldername");
             // The item id and change key are XML-escaped because they are placed inside attribute
             // values of the SOAP body built by plain string formatting.
@@ -34,7 +34,7 @@ namespace ceo190K {
             // Placeholders: {0} version, {1} DeleteItem attributes, {2} item id, {3} change key,
             // {4} impersonation header, which is inserted raw into the SOAP header.
             string requestTemplate = "<?xml version=\"1.0\" encoding=\"utf-8\"?><soap:Envelope xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"               xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\"               xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\">  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{4}  </soap:Header>\r\n  <soap:Body>    <m:DeleteItem {1}>      <m:ItemIds>        <t:ItemId Id=\"{2}\" ChangeKey=\"{3}\" />      </m:ItemIds>    </m:DeleteItem>  </soap:Body></soap:Envelope>";
-            request.r(AL.mb(requestTemplate, new string[] { platform, deleteAttributes, itemId, itemChangeKey, impersonationHeader }));
+            request.r(AL.Format(requestTemplate, new string[] { platform, deleteAttributes, itemId, itemChangeKey, impersonationHeader }));
             string response = "";
             try {
                 try {
@@ -51,20 +51,20 @@ namespace ceo190K {
                     // in the response counts as success. Without it, the response code and message
                     // text of the first response message become the thrown error.
                     if (response.IndexOf("NoError") < 0) {
-                        mappings.j("/Envelope/Body/DeleteItemResponse/ResponseMessages/DeleteItemResponseMessage/ResponseCode", "ResponseCode");
-                        mappings.j("/Envelope/Body/DeleteItemResponse/ResponseMessages/DeleteItemResponseMessage/MessageText", "MessageText");
+                        mappings.Put("/Envelope/Body/DeleteItemResponse/ResponseMessages/DeleteItemResponseMessage/ResponseCode", "ResponseCode");
+                        mappings.Put("/Envelope/Body/DeleteItemResponse/ResponseMessages/DeleteItemResponseMessage/MessageText", "MessageText");
                         // The prefix is cleared so the error columns come out as bare ResponseCode
                         // and MessageText rather than with the "ews" prefix set above.
                         parser.o("");
                         parser.P(mappings, "/Envelope/Body/DeleteItemResponse/ResponseMessages/DeleteItemResponseMessage", false);
                         parser.m(response);
                         SimpleList<OperationItem> errors = parser.Y();
-                        throw new OperationException("ExchangeError [" + errors.FP(0).nX("ResponseCode") + "]", errors.FP(0).nX("MessageText"));
+                        throw new OperationException("ExchangeError [" + errors.Get(0).nX("ResponseCode") + "]", errors.Get(0).nX("MessageText"));
                     }
                     // On success the result is taken from the attributes of the response message,
                     // which produces a single row.
-                    mappings.j("/Envelope/Body/DeleteItemResponse/ResponseMessages/DeleteItemResponseMessage@ResponseClass", "ResponseClass");
-                    mappings.j("/Envelope/Body/DeleteItemResponse/ResponseMessages/DeleteItemResponseMessage@ResponseCode", "ResponseCode");
+                    mappings.Put("/Envelope/Body/DeleteItemResponse/ResponseMessages/DeleteItemResponseMessage@ResponseClass", "ResponseClass");
+                    mappings.Put("/Envelope/Body/DeleteItemResponse/ResponseMessages/DeleteItemResponseMessage@ResponseCode", "ResponseCode");
                     parser.P(mappings, "/Envelope/Body/DeleteItemResponse/ResponseMessages/DeleteItemResponseMessage", false);
                     parser.m(response);
                     parser.I();
@@ -72,14 +72,14 @@ namespace ceo190K {
                     // Any failure, including the OperationException thrown just above, lands here. When the body
                     // holds a SOAP fault, the fault code and string replace the original
                     // exception, and the result is always wrapped in WrappedOperationException.
-                    if (!AL.fM(response) && response.IndexOf("<s:Fault>") > -1) {
-                        mappings.j("/Envelope/Body/Fault/faultcode", "ResponseCode");
-                        mappings.j("/Envelope/Body/Fault/faultstring", "MessageText");
+                    if (!AL.IsNullOrEmpty(response) && response.IndexOf("<s:Fault>") > -1) {
+                        mappings.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
+                        mappings.Put("/Envelope/Body/Fault/faultstring", "MessageText");
                         parser.o("");
                         parser.P(mappings, "/Envelope/Body/Fault", false);
                         parser.m(response);
                         SimpleList<OperationItem> faults = parser.Y();
-                        ex = new OperationException("ExchangeError [" + faults.FP(0).nX("ResponseCode") + "]", faults.FP(0).nX("MessageText"));
+                        ex = new OperationException("ExchangeError [" + faults.Get(0).nX("ResponseCode") + "]", faults.Get(0).nX("MessageText"));
                     }
                     throw new WrappedOperationException(ex);
                 }
@@ -97,13 +97,13 @@ namespace ceo190K {
             string attributes = "DeleteType=\"" + System.Security.SecurityElement.Escape(deleteType) + "\"";
             // An empty SendCancellationsMode falls back to SendToNone, so deleting a meeting sends
             // no cancellations unless asked.
-            string cancellations = AL.fM(O.nU("SendCancellationsMode")) ? " SendMeetingCancellations=\"SendToNone\"" : " SendMeetingCancellations=\"" + System.Security.SecurityElement.Escape(O.nU("SendCancellationsMode")) + "\"";
+            string cancellations = AL.IsNullOrEmpty(O.nU("SendCancellationsMode")) ? " SendMeetingCancellations=\"SendToNone\"" : " SendMeetingCancellations=\"" + System.Security.SecurityElement.Escape(O.nU("SendCancellationsMode")) + "\"";
             // The value is spelled "Occurence" with one r, and it goes into the request exactly as
             // written here.
             string taskOccurrences = " AffectedTaskOccurrences=\"SpecifiedOccurenceOnly\"";
-            if (AL.tS(folderName, "calendar")) {
+            if (AL.EqualsIgnoreCase(folderName, "calendar")) {
                 attributes += cancellations;
-            } else if (AL.tS(folderName, "tasks")) {
+            } else if (AL.EqualsIgnoreCase(folderName, "tasks")) {
                 attributes += taskOccurrences;
             }
             return attributes;
@@ -116,7 +116,7 @@ namespace ceo190K {
         /// the description and the input list.
         /// </summary>
         protected internal virtual string GetInfo() {
-            return "<mirorel:info desc='Deletes the specified Item on an Exchange Instance.'>" + bY.E("ews") + "<input name=server         desc='The URL to use for connecting to the Exchange server.' required=true /><input name=user           desc='The user to use for authenticating to the Exchange server.' required=false /><input name=password       desc='The password to use for authenticating to the Exchange server.' required=false /><input name=cookies        desc='The cookies to use for authenticating to the online Exchange server.' /><input name=authscheme\t\t  desc='The scheme to use when authenticating to the Exchange server.' values='NTLM,BASIC,DIGEST,NONE,NEGOTIATE,KERBEROSDELEGATION,OAUTH' default='BASIC' /><input name=kerberosspn    desc='The Service Principal Name for the Kerberos Domain Controller.' /><input name=usesso         desc='Whether or not to use Single Sign-On to authenticate to Exchange.' /><input name='kerberoskdc'       desc='The KDC setting of Kerberos, available when authscheme is Negotiate. '/><input name='kerberosrealm'     desc='The Realm setting of Kerberos, available when authscheme is Negotiate. '/><input name='firewall_server'   desc='The IP address or host name of the firewall.' source='firewall_host' /><input name='firewall_port'     desc='The port number of the firewall.' source='firewall_port' /><input name='firewall_user'     desc='The user Id used to authenticate with the firewall.' source='firewall_user' /><input name='firewall_password' desc='The password used to authenticate with the firewall.' source='firewall_password' /><input name='firewall_type'     desc='The type of the firewall.' values='NONE,TUNNEL,SOCKS4,SOCKS5' source='firewall_type' default='NONE'/><input name='proxy_server'      desc='The IP address or host name of the proxy server used for the request.' source='proxy_server' /><input name='proxy_auto'        desc='Whether or not the proxy should be detected from Windows system settings. This takes precedence over other proxy settings and is not available in Java.' source='proxy_auto' value='TRUE,FALSE' default='FALSE' /><input name='proxy_port'        desc='The port number of the proxy server.' source='proxy_port' /><input name='proxy_user'        desc='The user Id used to authenticate with the proxy server.' source='proxy_user' /><input name='proxy_password'    desc='The password used to authenticate with the proxy server.' source='proxy_password' /><input name='proxy_authscheme'  desc='The authentication scheme of the proxy server.'  values='BASIC,DIGEST,PROPRIETARY,NONE,NTLM,NEGOTIATE' def='BASIC' /><input name='proxy_authtoken'   desc='The proxy authentication token.' /><input name='proxy_ssltype'     desc='The SSL type of the proxy server.'  values='AUTO, ALWAYS, NEVER, TUNNEL' def='AUTO'/><input name=logfile      desc='Specifies a file where the request and response XML is logged.'/><input name=verbosity    desc='An integer describing the level of logging detail to use.'/><input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><input name=deletetype\t\t        desc='Defines the delete type for the command.' default='HardDelete'/><input name=foldername            desc='The folder containing the item.'/><input name=itemid                desc='The ID of the item.' /><output name=*                    desc='Entities may be returned with many values.'/></mirorel:info>";
+            return "<mirorel:info desc='Deletes the specified Item on an Exchange Instance.'>" + OperationInputInfo.E("ews") + "<input name=server         desc='The URL to use for connecting to the Exchange server.' required=true /><input name=user           desc='The user to use for authenticating to the Exchange server.' required=false /><input name=password       desc='The password to use for authenticating to the Exchange server.' required=false /><input name=cookies        desc='The cookies to use for authenticating to the online Exchange server.' /><input name=authscheme\t\t  desc='The scheme to use when authenticating to the Exchange server.' values='NTLM,BASIC,DIGEST,NONE,NEGOTIATE,KERBEROSDELEGATION,OAUTH' default='BASIC' /><input name=kerberosspn    desc='The Service Principal Name for the Kerberos Domain Controller.' /><input name=usesso         desc='Whether or not to use Single Sign-On to authenticate to Exchange.' /><input name='kerberoskdc'       desc='The KDC setting of Kerberos, available when authscheme is Negotiate. '/><input name='kerberosrealm'     desc='The Realm setting of Kerberos, available when authscheme is Negotiate. '/><input name='firewall_server'   desc='The IP address or host name of the firewall.' source='firewall_host' /><input name='firewall_port'     desc='The port number of the firewall.' source='firewall_port' /><input name='firewall_user'     desc='The user Id used to authenticate with the firewall.' source='firewall_user' /><input name='firewall_password' desc='The password used to authenticate with the firewall.' source='firewall_password' /><input name='firewall_type'     desc='The type of the firewall.' values='NONE,TUNNEL,SOCKS4,SOCKS5' source='firewall_type' default='NONE'/><input name='proxy_server'      desc='The IP address or host name of the proxy server used for the request.' source='proxy_server' /><input name='proxy_auto'        desc='Whether or not the proxy should be detected from Windows system settings. This takes precedence over other proxy settings and is not available in Java.' source='proxy_auto' value='TRUE,FALSE' default='FALSE' /><input name='proxy_port'        desc='The port number of the proxy server.' source='proxy_port' /><input name='proxy_user'        desc='The user Id used to authenticate with the proxy server.' source='proxy_user' /><input name='proxy_password'    desc='The password used to authenticate with the proxy server.' source='proxy_password' /><input name='proxy_authscheme'  desc='The authentication scheme of the proxy server.'  values='BASIC,DIGEST,PROPRIETARY,NONE,NTLM,NEGOTIATE' def='BASIC' /><input name='proxy_authtoken'   desc='The proxy authentication token.' /><input name='proxy_ssltype'     desc='The SSL type of the proxy server.'  values='AUTO, ALWAYS, NEVER, TUNNEL' def='AUTO'/><input name=logfile      desc='Specifies a file where the request and response XML is logged.'/><input name=verbosity    desc='An integer describing the level of logging detail to use.'/><input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><input name=deletetype\t\t        desc='Defines the delete type for the command.' default='HardDelete'/><input name=foldername            desc='The folder containing the item.'/><input name=itemid                desc='The ID of the item.' /><output name=*                    desc='Entities may be returned with many values.'/></mirorel:info>";
         }
         public DeleteItemOperation() {
         }

@@ -24,7 +24,7 @@ namespace ceo190K
         {
             OperationItem webDataBaseProperties = O.qa();
             this.m = new HttpRequestSettings(webDataBaseProperties);
-            if (AL.tS(webDataBaseProperties.nX("AuthScheme"), "OAuth") && !AL.fM(webDataBaseProperties.nX("token")))
+            if (AL.EqualsIgnoreCase(webDataBaseProperties.nX("AuthScheme"), "OAuth") && !AL.IsNullOrEmpty(webDataBaseProperties.nX("token")))
             {
                 this.m.xS("Bearer " + webDataBaseProperties.nX("token"));
             }
@@ -32,12 +32,12 @@ namespace ceo190K
             this.m.xf(this.GetConnectionId(this.O));
             this.m.lM(this.O.nU("server"));
             this.m.xi("text/xml; charset=utf-8");
-            if (!AL.fM(this.O.nU("logfile")))
+            if (!AL.IsNullOrEmpty(this.O.nU("logfile")))
             {
                 this.m.xT("TransferredRequest=On");
             }
             String recordtofile = this.O.nU("recordtofile");
-            if (!AL.fM(recordtofile))
+            if (!AL.IsNullOrEmpty(recordtofile))
             {
                 this.m.xT("RecordToFile=\"" + recordtofile + "\"");
             }
@@ -53,31 +53,31 @@ namespace ceo190K
             {
                 String availfolders = "";
                 availfolders = this.IsNewerThanExchange2010(MasterCategory) ? "calendar,contacts,deleteditems,drafts,inbox,journal,notes,outbox,sentitems,tasks,msgfolderroot,root,junkemail,searchfolders,voicemail,recoverableitemsroot,recoverableitemsdeletions,recoverableitemsversions,recoverableitemspurges,archiveroot,archivemsgfolderroot,archivedeleteditems,archiveinbox,archiverecoverableitemsroot,archiverecoverableitemsdeletions,archiverecoverableitemsversions,archiverecoverableitemspurges,syncissues,conflicts,localfailures,serverfailures,recipientcache,quickcontacts,conversationhistory,todosearch,mycontacts,directory,imcontactlist,peopleconnect,favorites,publicfoldersroot,adminauditlogs" : "calendar,contacts,deleteditems,drafts,inbox,journal,notes,outbox,sentitems,tasks,msgfolderroot,root,junkemail,searchfolders,voicemail,recoverableitemsroot,recoverableitemsdeletions,recoverableitemsversions,recoverableitemspurges,archiveroot,archivemsgfolderroot,archivedeleteditems,archiverecoverableitemsroot,archiverecoverableitemsdeletions,archiverecoverableitemsversions,archiverecoverableitemspurges,publicfoldersroot";
-                Object[] navpath = AL.OE(availfolders, false, ',');
+                Object[] navpath = AL.Split(availfolders, false, ',');
                 for (int i = 0; i < navpath.Length; i++)
                 {
                     String k = (String)navpath[i];
                     if (vsrq.Equals("*"))
                     {
-                        b += AL.mb("        <t:DistinguishedFolderId Id=\"{0}\"/>\r\n", k);
+                        b += AL.Format("        <t:DistinguishedFolderId Id=\"{0}\"/>\r\n", k);
                     }
                     else
                     {
                         /// Changes for empty shared mailboxes. The calendar folder can be selected for empty shared mailboxes,
                         /// so it is used when the folder is in the list of folders and a shared mailbox email is set.
-                        String[] selectedfolders = AL.OE(vsrq, false, ',');
+                        String[] selectedfolders = AL.Split(vsrq, false, ',');
                         for (int j = 0; j < selectedfolders.Length; j++)
                         {
                             String i2 = (String)selectedfolders[j];
                             if (k.Equals(i2))
                             {
-                                if (!AL.fM(this.O.nU("sharedmailboxemail")))
+                                if (!AL.IsNullOrEmpty(this.O.nU("sharedmailboxemail")))
                                 {
                                     b += "        <t:DistinguishedFolderId Id=\"calendar\">\n\t" + "   <t:Mailbox>\n\t     <t:EmailAddress>" + this.O.nU("sharedmailboxemail") + "</t:EmailAddress>\n\t   </t:Mailbox>\n" + "        </t:DistinguishedFolderId>\n";
                                 }
                                 else
                                 {
-                                    b += AL.mb("        <t:DistinguishedFolderId Id=\"{0}\"/>\r\n", i2);
+                                    b += AL.Format("        <t:DistinguishedFolderId Id=\"{0}\"/>\r\n", i2);
                                 }
                                 break;
                             }
@@ -88,11 +88,11 @@ namespace ceo190K
             else
             {
                 /// Output for FIND REQUEST for non 'DistinguishedFolderId Id'
-                Object[] navpath = AL.OE(vsrq, false, ',');
+                Object[] navpath = AL.Split(vsrq, false, ',');
                 for (int k = 0; k < navpath.Length; k++)
                 {
                     String newp = (String)navpath[k];
-                    b += AL.mb("        <t:FolderId Id=\"{0}\"/>\r\n", newp);
+                    b += AL.Format("        <t:FolderId Id=\"{0}\"/>\r\n", newp);
                 }
             }
             return b;
@@ -103,7 +103,7 @@ namespace ceo190K
         private String GetConnectionId(OperationContext OXa)
         {
             String o = null;
-            if (AL.tH(OXa.nU(""), false))
+            if (AL.ParseBool(OXa.nU(""), false))
             {
                 o = OXa.nU("connectionid");
             }
@@ -114,9 +114,9 @@ namespace ceo190K
         /// </summary>
         public String Y(String ImpUser, String ImpType)
         {
-            if (!AL.fM(ImpUser))
+            if (!AL.IsNullOrEmpty(ImpUser))
             {
-                return AL.mb("    <t:ExchangeImpersonation>\r\n      <t:ConnectingSID>\r\n        <t:{0}>{1}</t:{0}>\r\n      </t:ConnectingSID>\r\n    </t:ExchangeImpersonation>\r\n", ImpType, ImpUser);
+                return AL.Format("    <t:ExchangeImpersonation>\r\n      <t:ConnectingSID>\r\n        <t:{0}>{1}</t:{0}>\r\n      </t:ConnectingSID>\r\n    </t:ExchangeImpersonation>\r\n", ImpType, ImpUser);
             }
             return "";
         }
@@ -126,7 +126,7 @@ namespace ceo190K
         /// </summary>
         protected internal String K()
         {
-            String a = AL.tN(this.O.nU("traversal"), "Shallow");
+            String a = AL.DefaultIfEmpty(this.O.nU("traversal"), "Shallow");
             if (!a.Equals("Shallow") && !a.Equals("Deep") && !a.Equals("SoftDeleted"))
             {
                 throw new OperationException("ExchangeError", "Traversal must be be one of [\"Shallow\", \"Deep\", \"SoftDeleted\"].");
@@ -149,20 +149,20 @@ namespace ceo190K
                 for (int i = 0; i < properties.ni("fieldname"); i++)
                 {
                     String fieldname = properties.Un("fieldname", i).ToLower();
-                    if (!AL.fM(properties.Un("fielduri", i)) && (select.Equals("*") || select.IndexOf(fieldname) > -1))
+                    if (!AL.IsNullOrEmpty(properties.Un("fielduri", i)) && (select.Equals("*") || select.IndexOf(fieldname) > -1))
                     {
-                        if (AL.fM(properties.Un("fieldindex", i)))
+                        if (AL.IsNullOrEmpty(properties.Un("fieldindex", i)))
                         {
-                            if (b.IndexOf(AL.mb(fielduri, properties.Un("fielduri", i))) < 0)
+                            if (b.IndexOf(AL.Format(fielduri, properties.Un("fielduri", i))) < 0)
                             {
-                                b += AL.mb(fielduri, properties.Un("fielduri", i));
+                                b += AL.Format(fielduri, properties.Un("fielduri", i));
                             }
                         }
                         else
                         {
-                            if (b.IndexOf(AL.mb(fieldindex, new String[] { properties.Un("fielduri", i), properties.Un("fieldindex", i) })) < 0)
+                            if (b.IndexOf(AL.Format(fieldindex, new String[] { properties.Un("fielduri", i), properties.Un("fieldindex", i) })) < 0)
                             {
-                                b += AL.mb(fieldindex, new String[] { properties.Un("fielduri", i), properties.Un("fieldindex", i) });
+                                b += AL.Format(fieldindex, new String[] { properties.Un("fielduri", i), properties.Un("fieldindex", i) });
                             }
                         }
                     }
@@ -176,12 +176,12 @@ namespace ceo190K
         public String u(String relationship, String response, String columnname)
         {
             Int32 indexvalue = response.IndexOf(relationship + "/");
-            String temp = StringHelpers.V(response, indexvalue);
+            String temp = StringHelpers.Substring(response, indexvalue);
             Int32 openBracket = temp.IndexOf("[");
             Int32 closeBracket = temp.IndexOf("]");
-            if (openBracket > 0 && closeBracket > 0 && !AL.fM(columnname))
+            if (openBracket > 0 && closeBracket > 0 && !AL.IsNullOrEmpty(columnname))
             {
-                temp = StringHelpers.V(temp, 0, openBracket);
+                temp = StringHelpers.Substring(temp, 0, openBracket);
             }
             return temp;
         }
@@ -233,7 +233,7 @@ namespace ceo190K
             {
                 return "/Folders/Folder";
             }
-            else if (AL.tS(type, "Calendar_ModifiedOccurrences"))
+            else if (AL.EqualsIgnoreCase(type, "Calendar_ModifiedOccurrences"))
             {
                 return "/Items/CalendarItem/ModifiedOccurrences/Occurrence";
             }
@@ -251,15 +251,15 @@ namespace ceo190K
         /// </summary>
         public void p(OperationContext updateProperties, String type, String operation)
         {
-            if (AL.fM(operation))
+            if (AL.IsNullOrEmpty(operation))
             {
                 for (int i = 0; i < updateProperties.ni("fieldname"); i++)
                 {
-                    if (AL.tS(updateProperties.Un("fieldname", i), "Recurrence_Type"))
+                    if (AL.EqualsIgnoreCase(updateProperties.Un("fieldname", i), "Recurrence_Type"))
                     {
                         this.D(updateProperties.Un("fieldvalue", i));
                     }
-                    else if (AL.tS(updateProperties.Un("fieldname", i), "Recurrence_Duration"))
+                    else if (AL.EqualsIgnoreCase(updateProperties.Un("fieldname", i), "Recurrence_Duration"))
                     {
                         this.V(updateProperties.Un("fieldvalue", i));
                     }
@@ -271,14 +271,14 @@ namespace ceo190K
                 XmlItemReader recurRule = new XmlItemReader(updateProperties);
                 if (type.Equals("Calendar"))
                 {
-                    seData.j("", "rec_type");
-                    seData.j("", "rec_dur");
+                    seData.Put("", "rec_type");
+                    seData.Put("", "rec_dur");
                     recurRule.P(seData, "", false);
                 }
                 else if (type.Equals("Tasks"))
                 {
-                    seData.j("", "rec_type");
-                    seData.j("", "rec_dur");
+                    seData.Put("", "rec_type");
+                    seData.Put("", "rec_dur");
                     recurRule.P(seData, "", false);
                 }
             }
@@ -302,7 +302,7 @@ namespace ceo190K
         /// </summary>
         public String Y()
         {
-            if (AL.fM(this.recurrenceType))
+            if (AL.IsNullOrEmpty(this.recurrenceType))
             {
                 throw new OperationException("ExchangeError", "Recurrence_Type field must be set.");
             }
@@ -313,7 +313,7 @@ namespace ceo190K
         /// </summary>
         public String Q()
         {
-            if (AL.fM(this.recurrenceDuration))
+            if (AL.IsNullOrEmpty(this.recurrenceDuration))
             {
                 throw new OperationException("ExchangeError", "Recurrence_Duration field must be set.");
             }

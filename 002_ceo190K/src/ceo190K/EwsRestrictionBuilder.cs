@@ -92,13 +92,13 @@ namespace ceo190K
 						for (int i = 0; i < columnInfos.Length; i = i + 1)
 						{
 							ColumnInfo columnInfo = columnInfos[i];
-							if (StringHelpers.I(columnName, columnInfo.GetColumnName()))
+							if (StringHelpers.EqualsIgnoreCase(columnName, columnInfo.GetColumnName()))
 							{
 								columnName = columnInfo.GetColumnName();
 								break;
 							}
 						}
-						if (!StringHelpers.I(columnName, "parentfolderid"))
+						if (!StringHelpers.EqualsIgnoreCase(columnName, "parentfolderid"))
 						{
 							iNb.Add(columnName);
 						}
@@ -127,7 +127,7 @@ namespace ceo190K
 						{
 							throw new OperationException("BuildExchangeData", "The value can not be evaluated");
 						}
-						if (AL.fM(text))
+						if (AL.IsNullOrEmpty(text))
 						{
 							text = " ";
 						}
@@ -193,9 +193,9 @@ namespace ceo190K
 					if (orderBy.Size() > 0)
 					{
 						SqlOrderSpec sqlOrderSpec = orderBy.Get(0);
-						tP.lq("<m:SortOrder>");
+						tP.Append("<m:SortOrder>");
 						string str = (sqlOrderSpec.GetOrder() == SqlOrderType.ASC) ? "Ascending" : "Descending";
-						tP.lq("<t:FieldOrder Order=\"" + str + "\">");
+						tP.Append("<t:FieldOrder Order=\"" + str + "\">");
 						string resolvedColumnName = sqlOrderSpec.GetResolvedColumnName();
 						string text = "";
 						string text2 = "";
@@ -203,20 +203,20 @@ namespace ceo190K
 						for (int i = 0; i < columnInfos.Length; i = i + 1)
 						{
 							ColumnInfo columnInfo = columnInfos[i];
-							if (columnInfo.GetColumnName() != null && NameComparison.VH(columnInfo.GetColumnName(), resolvedColumnName))
+							if (columnInfo.GetColumnName() != null && NameComparison.SameName(columnInfo.GetColumnName(), resolvedColumnName))
 							{
 								text2 = columnInfo.GetExtraInfo("other:fieldURI");
 								text = columnInfo.GetExtraInfo("other:fieldindex");
 								break;
 							}
 						}
-						if (AL.fM(text))
+						if (AL.IsNullOrEmpty(text))
 						{
-							tP.lq("<t:FieldURI FieldURI=\"" + text2 + "\" />");
+							tP.Append("<t:FieldURI FieldURI=\"" + text2 + "\" />");
 						}
 						else
 						{
-							tP.lq(string.Concat(new string[]
+							tP.Append(string.Concat(new string[]
 							{
 								"<t:IndexedFieldURI FieldURI=\"",
 								text2,
@@ -225,8 +225,8 @@ namespace ceo190K
 								"\" />"
 							}));
 						}
-						tP.lq("</t:FieldOrder>");
-						tP.lq("</m:SortOrder>");
+						tP.Append("</t:FieldOrder>");
+						tP.Append("</m:SortOrder>");
 					}
 				}
 			}
@@ -284,14 +284,14 @@ namespace ceo190K
 						for (int i = 0; i < columnInfos.Length; i = i + 1)
 						{
 							ColumnInfo columnInfo = columnInfos[i];
-							if (StringHelpers.I(serverValue, columnInfo.GetColumnName()))
+							if (StringHelpers.EqualsIgnoreCase(serverValue, columnInfo.GetColumnName()))
 							{
 								serverValue = columnInfo.GetColumnName();
 								fieldNameSetter.Add(serverValue);
 								break;
 							}
 						}
-						if (StringHelpers.I(serverValue, "parentfolderid"))
+						if (StringHelpers.EqualsIgnoreCase(serverValue, "parentfolderid"))
 						{
 							continue;
 						}
@@ -301,14 +301,14 @@ namespace ceo190K
 							text3 = sqlColumn.GetValueExpr().Evaluate().GetOriginalValue().ToString();
 							if (sqlColumn.GetValueExpr().Evaluate().GetValueType() == SqlValueType.BOOLEAN || this.cache.r(serverValue).GetDataType() == 3)
 							{
-								text3 = (AL.tH(text3, false) ? "true" : "false");
+								text3 = (AL.ParseBool(text3, false) ? "true" : "false");
 							}
 						}
 						catch (Exception)
 						{
 							throw new OperationException("BuildExchangeData", "The value can not be evaluated");
 						}
-						if (AL.fM(text3))
+						if (AL.IsNullOrEmpty(text3))
 						{
 							text3 = " ";
 						}
@@ -327,9 +327,9 @@ namespace ceo190K
 					}
 				}
 			}
-			output.lq(text);
-			output.lq("|");
-			output.lq(text2);
+			output.Append(text);
+			output.Append("|");
+			output.Append(text2);
 		}
 
 		private bool BuildParentFolderIds(SqlExpression condition, TextBuilder output, SqlCollection<SqlColumn> values)
@@ -368,7 +368,7 @@ namespace ceo190K
 					{
 						TextSlot xu = new TextSlot();
 						TextSlot xu2 = new TextSlot();
-						if (!QueryHelpers.l(sqlCriteria, xu, xu2, this.cache, @operator, ""))
+						if (!QueryHelpers.ReadComparison(sqlCriteria, xu, xu2, this.cache, @operator, ""))
 						{
 							result = false;
 						}
@@ -382,11 +382,11 @@ namespace ceo190K
 							}
 							else
 							{
-								if (!AL.fM(output.ToString()))
+								if (!AL.IsNullOrEmpty(output.ToString()))
 								{
-									output.lq(",");
+									output.Append(",");
 								}
-								output.lq(text);
+								output.Append(text);
 								result = true;
 							}
 						}
@@ -413,11 +413,11 @@ namespace ceo190K
 							}
 							if (sqlColumn.GetColumnName().ToLower().Equals("parentfolderid"))
 							{
-								if (!AL.fM(output.ToString()))
+								if (!AL.IsNullOrEmpty(output.ToString()))
 								{
-									output.lq(",");
+									output.Append(",");
 								}
-								output.lq(text2);
+								output.Append(text2);
 								result = true;
 								break;
 							}
@@ -448,26 +448,26 @@ namespace ceo190K
 					{
 						if (logicOp == SqlLogicalOperator.Or)
 						{
-							output.lq("<t:Or>");
+							output.Append("<t:Or>");
 						}
 					}
 					else
 					{
-						output.lq("<t:And>");
+						output.Append("<t:And>");
 					}
-					output.lq(tP.ToString());
-					output.lq(tP2.ToString());
+					output.Append(tP.ToString());
+					output.Append(tP2.ToString());
 					SqlLogicalOperator logicOp2 = sqlCondition.GetLogicOp();
 					if (logicOp2 != SqlLogicalOperator.And)
 					{
 						if (logicOp2 == SqlLogicalOperator.Or)
 						{
-							output.lq("</t:Or>");
+							output.Append("</t:Or>");
 						}
 					}
 					else
 					{
-						output.lq("</t:And>");
+						output.Append("</t:And>");
 					}
 					result = true;
 				}
@@ -484,7 +484,7 @@ namespace ceo190K
 					}
 					if (tP3 != null && and)
 					{
-						output.lq(tP3.ToString());
+						output.Append(tP3.ToString());
 						result = true;
 					}
 				}
@@ -514,7 +514,7 @@ namespace ceo190K
 				{
 					TextSlot xu = new TextSlot();
 					TextSlot xu2 = new TextSlot();
-					if (!QueryHelpers.l(sqlCriteria, xu, xu2, this.cache, @operator, ""))
+					if (!QueryHelpers.ReadComparison(sqlCriteria, xu, xu2, this.cache, @operator, ""))
 					{
 						result = false;
 					}
@@ -582,7 +582,7 @@ namespace ceo190K
 									for (int j = 0; j < columnInfos.Length; j = j + 1)
 									{
 										ColumnInfo columnInfo = columnInfos[j];
-										if (columnInfo.GetColumnName() != null && NameComparison.VH(columnInfo.GetColumnName(), text))
+										if (columnInfo.GetColumnName() != null && NameComparison.SameName(columnInfo.GetColumnName(), text))
 										{
 											text3 = ExchangeProcedureBase.G(columnInfo);
 											text3 = text3.ToLower();
@@ -591,7 +591,7 @@ namespace ceo190K
 											break;
 										}
 									}
-									if (!AL.fM(text4) && !text3.Equals("") && !text3.Equals("aggregate"))
+									if (!AL.IsNullOrEmpty(text4) && !text3.Equals("") && !text3.Equals("aggregate"))
 									{
 										value = FormatValue(value, text3);
 										if (this.isLikeComparison)
@@ -601,15 +601,15 @@ namespace ceo190K
 												text2 = "Contains";
 												string text6 = "";
 												string text7 = "Exact";
-												if (value.StartsWith("%") && StringHelpers.V(value, 1).EndsWith("%"))
+												if (value.StartsWith("%") && StringHelpers.Substring(value, 1).EndsWith("%"))
 												{
 													text6 = "Substring";
-													value = StringHelpers.V(value, 1, value.Length - 1);
+													value = StringHelpers.Substring(value, 1, value.Length - 1);
 												}
 												else if (value.EndsWith("%"))
 												{
 													text6 = "Prefixed";
-													value = StringHelpers.V(value, 0, value.Length - 1);
+													value = StringHelpers.Substring(value, 0, value.Length - 1);
 												}
 												else if (value.StartsWith("%"))
 												{
@@ -618,7 +618,7 @@ namespace ceo190K
 														result = false;
 														return result;
 													}
-													throw new OperationException("Exchange Error", AL.mb("Unsupported comparison: {0}", new string[]
+													throw new OperationException("Exchange Error", AL.Format("Unsupported comparison: {0}", new string[]
 													{
 														value
 													}));
@@ -632,9 +632,9 @@ namespace ceo190K
 												}
 												if (condition is SqlConditionNot)
 												{
-													output.lq("<t:Not>");
+													output.Append("<t:Not>");
 												}
-												output.lq(string.Concat(new string[]
+												output.Append(string.Concat(new string[]
 												{
 													"<t:",
 													text2,
@@ -644,13 +644,13 @@ namespace ceo190K
 													text7,
 													"\" >"
 												}));
-												if (AL.fM(text5))
+												if (AL.IsNullOrEmpty(text5))
 												{
-													output.lq("<t:FieldURI FieldURI=\"" + text4 + "\" />");
+													output.Append("<t:FieldURI FieldURI=\"" + text4 + "\" />");
 												}
 												else
 												{
-													output.lq(string.Concat(new string[]
+													output.Append(string.Concat(new string[]
 													{
 														"<t:IndexedFieldURI FieldURI=\"",
 														text4,
@@ -659,30 +659,30 @@ namespace ceo190K
 														"\" />"
 													}));
 												}
-												output.lq("<t:Constant Value=\"" + AL.fl(value) + "\" />");
-												output.lq("</t:" + text2 + ">");
+												output.Append("<t:Constant Value=\"" + AL.EscapeXml(value) + "\" />");
+												output.Append("</t:" + text2 + ">");
 											}
 										}
 										else
 										{
 											if (condition is SqlConditionNot)
 											{
-												output.lq("<t:Not>");
+												output.Append("<t:Not>");
 											}
 											if (text2.Equals("IN"))
 											{
-												output.lq(this.BuildInRestriction(text, value, text5, text4));
+												output.Append(this.BuildInRestriction(text, value, text5, text4));
 											}
 											else
 											{
-												output.lq("<t:" + text2 + ">");
-												if (AL.fM(text5))
+												output.Append("<t:" + text2 + ">");
+												if (AL.IsNullOrEmpty(text5))
 												{
-													output.lq("<t:FieldURI FieldURI=\"" + text4 + "\" />");
+													output.Append("<t:FieldURI FieldURI=\"" + text4 + "\" />");
 												}
 												else
 												{
-													output.lq(string.Concat(new string[]
+													output.Append(string.Concat(new string[]
 													{
 														"<t:IndexedFieldURI FieldURI=\"",
 														text4,
@@ -691,13 +691,13 @@ namespace ceo190K
 														"\" />"
 													}));
 												}
-												output.lq("<t:FieldURIOrConstant><t:Constant Value=\"" + AL.fl(value) + "\" /></t:FieldURIOrConstant>");
-												output.lq("</t:" + text2 + ">");
+												output.Append("<t:FieldURIOrConstant><t:Constant Value=\"" + AL.EscapeXml(value) + "\" /></t:FieldURIOrConstant>");
+												output.Append("</t:" + text2 + ">");
 											}
 										}
 										if (condition is SqlConditionNot)
 										{
-											output.lq("</t:Not>");
+											output.Append("</t:Not>");
 										}
 										result = true;
 									}
@@ -749,7 +749,7 @@ namespace ceo190K
 				{
 					TextSlot xu = new TextSlot();
 					TextSlot xu2 = new TextSlot();
-					if (!QueryHelpers.l(sqlCriteria, xu, xu2, this.cache, @operator, ""))
+					if (!QueryHelpers.ReadComparison(sqlCriteria, xu, xu2, this.cache, @operator, ""))
 					{
 						result = false;
 					}
@@ -764,7 +764,7 @@ namespace ceo190K
 						}
 						else
 						{
-							output.lq(value);
+							output.Append(value);
 							result = true;
 						}
 					}
@@ -778,7 +778,7 @@ namespace ceo190K
 			string text = "";
 			if (!columnName.Equals("itemid"))
 			{
-				string[] array = AL.OR(values, true, "||");
+				string[] array = AL.Split(values, true, "||");
 				for (int i = 0; i < array.Length; i = i + 1)
 				{
 					if (i < array.Length - 1)
@@ -786,7 +786,7 @@ namespace ceo190K
 						text += "<t:Or>";
 					}
 					text += "<t:IsEqualTo>";
-					if (AL.fM(fieldIndex))
+					if (AL.IsNullOrEmpty(fieldIndex))
 					{
 						text = text + "<t:FieldURI FieldURI=\"" + fieldUri + "\" />";
 					}
@@ -803,7 +803,7 @@ namespace ceo190K
 							"\" />"
 						});
 					}
-					text = text + "<t:FieldURIOrConstant><t:Constant Value=\"" + AL.fl(array[i]) + "\" /></t:FieldURIOrConstant>";
+					text = text + "<t:FieldURIOrConstant><t:Constant Value=\"" + AL.EscapeXml(array[i]) + "\" /></t:FieldURIOrConstant>";
 					text += "</t:IsEqualTo>";
 				}
 				for (int j = 0; j < array.Length - 1; j = j + 1)
@@ -817,9 +817,9 @@ namespace ceo190K
 		private string GetColumnDataType(SqlColumn column)
 		{
 			string result = "";
-			ColumnInfo columnInfo = QueryHelpers.A(column.GetColumnName(), this.cache);
+			ColumnInfo columnInfo = QueryHelpers.ColumnByName(column.GetColumnName(), this.cache);
 			result = columnInfo.GetExtraInfo("other:DataSourceDataType");
-			if (AL.fM(result))
+			if (AL.IsNullOrEmpty(result))
 			{
 				result = ExchangeProcedureBase.G(columnInfo);
 			}
@@ -830,16 +830,16 @@ namespace ceo190K
 		{
 			if (dataType.Equals("edm.datetime"))
 			{
-				value = ServiceDateTime.p(value, false, true).yj("yyyy-MM-dd'T'HH:mm:ssZ");
+				value = ServiceDateTime.Parse(value, false, true).Format("yyyy-MM-dd'T'HH:mm:ssZ");
 			}
 			else if (dataType.Equals("edm.time"))
 			{
-				value = ServiceDateTime.p(value, false, true).yj("");
+				value = ServiceDateTime.Parse(value, false, true).Format("");
 			}
 			return value;
 		}
 
-		/// <summary>The operator of a comparison as read with its column first (QueryHelpers.l puts the column on the left): 20 &lt; x is x &gt; 20.</summary>
+		/// <summary>The operator of a comparison as read with its column first (QueryHelpers.ReadComparison puts the column on the left): 20 &lt; x is x &gt; 20.</summary>
 		private static ComparisonType Mirrored(SqlCriteria criteria)
 		{
 			ComparisonType comparison = criteria.GetOperator();

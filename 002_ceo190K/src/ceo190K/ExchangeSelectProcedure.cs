@@ -54,9 +54,9 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     
     //we need the body type
     string bodytype=null;
-    if(AL.tS(y.GetConnectionProperty("BodyType"),"html")){bodytype="HTML";}
-    else if(AL.tS(y.GetConnectionProperty("BodyType"),"text")){bodytype="Text";}
-    else if(AL.tS(y.GetConnectionProperty("BodyType"),"best")){bodytype="Best";}
+    if(AL.EqualsIgnoreCase(y.GetConnectionProperty("BodyType"),"html")){bodytype="HTML";}
+    else if(AL.EqualsIgnoreCase(y.GetConnectionProperty("BodyType"),"text")){bodytype="Text";}
+    else if(AL.EqualsIgnoreCase(y.GetConnectionProperty("BodyType"),"best")){bodytype="Best";}
     
     r.yh("bodytype",bodytype); 
         
@@ -70,10 +70,10 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     string parentfolderid="";
     
     //cache the content setting
-    includeContent=AL.tH(y.GetConnectionProperty("IncludeContent"),false) && !StringHelpers.I(base.c,"Folders") && !StringHelpers.I(base.c,"Calendar_OptionalAttendees") && !StringHelpers.I(base.c,"Calendar_RequiredAttendees");
+    includeContent=AL.ParseBool(y.GetConnectionProperty("IncludeContent"),false) && !StringHelpers.EqualsIgnoreCase(base.c,"Folders") && !StringHelpers.EqualsIgnoreCase(base.c,"Calendar_OptionalAttendees") && !StringHelpers.EqualsIgnoreCase(base.c,"Calendar_RequiredAttendees");
     
     //people seem to think that you cannot retrieve a folder or contact if you use get object - so we have to work this out.
-    useCalendarView=AL.tH(r.nX("UseCalendarView"),false);
+    useCalendarView=AL.ParseBool(r.nX("UseCalendarView"),false);
 
     // The calendar view fixes its own range, so any WHERE-derived filter is dropped here.
     if(useCalendarView){
@@ -87,7 +87,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     }else{
       //get operation
       //if this is a folder search and no filter was specified, we could do a getfolder, however this only handles one folder
-      if(!AL.fM(context.nU("operationname"))){
+      if(!AL.IsNullOrEmpty(context.nU("operationname"))){
         operation=context.nU("operationName");
       }else{
         
@@ -100,9 +100,9 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
         bool multiple_or=filter.Contains("<t:Or>");
         
         if(filter_item){//item search
-          operation=(!multiple_and && !multiple_or) || (rowIndex==0 && limit==1) || (!AL.fM(context.nU("ItemId")) && context.nU("ItemId").Contains(","))?getItemOperation:findItemOperation;
+          operation=(!multiple_and && !multiple_or) || (rowIndex==0 && limit==1) || (!AL.IsNullOrEmpty(context.nU("ItemId")) && context.nU("ItemId").Contains(","))?getItemOperation:findItemOperation;
         }else if(filter_folder){//folder search
-          operation=(!multiple_and && !multiple_or) || (rowIndex==0 && limit==1) || (!AL.fM(context.nU("FolderId")) && context.nU("FolderId").Contains(","))?getFolderOperation:findFolderOperation;
+          operation=(!multiple_and && !multiple_or) || (rowIndex==0 && limit==1) || (!AL.IsNullOrEmpty(context.nU("FolderId")) && context.nU("FolderId").Contains(","))?getFolderOperation:findFolderOperation;
         }
       }
     }
@@ -115,7 +115,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     
     //if the operation is still empty, doing a getItem is pointless as you do not communicate the folder
     if(operation.Length==0){
-      operation=AL.tS(base.c,"Folders")?findFolderOperation:findItemOperation;
+      operation=AL.EqualsIgnoreCase(base.c,"Folders")?findFolderOperation:findItemOperation;
     }
 
     //cache the parent folder id to ensure that folders match filters
@@ -134,17 +134,17 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     //build the cell names and values that are required
     foreach(ColumnInfo column in djh.A()){
       string val_column=column.GetColumnName();
-      string val_xpath=AL.tN(column.GetExtraInfo("other:xPath"),"");
-      string val_uri=AL.tN(column.GetExtraInfo("other:fielduri"),"");
-      string val_index=AL.tN(column.GetExtraInfo("other:fieldindex"),"");
-      string val_operation=AL.tN(column.GetExtraInfo("other:operation"),"");
-      string val_folders=AL.tN(column.GetExtraInfo("other:fieldfolders"),"");
+      string val_xpath=AL.DefaultIfEmpty(column.GetExtraInfo("other:xPath"),"");
+      string val_uri=AL.DefaultIfEmpty(column.GetExtraInfo("other:fielduri"),"");
+      string val_index=AL.DefaultIfEmpty(column.GetExtraInfo("other:fieldindex"),"");
+      string val_operation=AL.DefaultIfEmpty(column.GetExtraInfo("other:operation"),"");
+      string val_folders=AL.DefaultIfEmpty(column.GetExtraInfo("other:fieldfolders"),"");
       
       // A column with no xPath defaults to "<table element>/<column name>".
-      val_xpath=AL.fM(val_xpath)?ExchangeProcedureBase.N(base.c)+"/"+val_column:val_xpath;
+      val_xpath=AL.IsNullOrEmpty(val_xpath)?ExchangeProcedureBase.N(base.c)+"/"+val_column:val_xpath;
       
       //build the partial response depending upon the xpath
-			if(!select.Equals("*")&&ExchangeProcedureBase.m(AL.OE(select.ToLower(),true,','),val_column.ToLower())<=-1){
+			if(!select.Equals("*")&&ExchangeProcedureBase.m(AL.Split(select.ToLower(),true,','),val_column.ToLower())<=-1){
 				continue;
 			}
 			
@@ -154,13 +154,13 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
         || ((operation.Equals(findItemOperation) & val_operation.Equals(findItemOperation))
           ||
             (
-              ((operation.Equals(findFolderOperation)) && (AL.fM(val_folders) || (!AL.fM(folderid) && val_folders.IndexOf(folderid)>-1))) 
+              ((operation.Equals(findFolderOperation)) && (AL.IsNullOrEmpty(val_folders) || (!AL.IsNullOrEmpty(folderid) && val_folders.IndexOf(folderid)>-1))) 
             )
           )
         ){
                 
         if(!columnNames.ContainsKey(val_column)){
-          columnNames.j(val_column.ToLower(),val_column);
+          columnNames.Put(val_column.ToLower(),val_column);
         }
         
 			//there is certain columns that are 'special', such as recurrence related data and use a qualifier e.g. recType 
@@ -169,9 +169,9 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 			  // gets a type prefix in its name, for example
 			  // "WeeklyRecurrence_Recurrence_Interval"; other columns keep their name on every
 			  // copy.
-			  string[] rec_types=AL.mA(recurrenceTypes,",");//we do this seperately because the rec type is determined from a set of column names, and can grow and shrink
+			  string[] rec_types=AL.Split(recurrenceTypes,",");//we do this seperately because the rec type is determined from a set of column names, and can grow and shrink
 			  foreach(string recType in rec_types){
-		      if(AL.tS(val_column,"Recurrence_Interval")){
+		      if(AL.EqualsIgnoreCase(val_column,"Recurrence_Interval")){
             r.yh("fieldname#",recType+"_"+val_column);
 					}else{
             r.yh("fieldname#",val_column);
@@ -181,13 +181,13 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
             r.yh("fieldindex#",val_index);
             // The xpath index key keeps the literal {rec_type} placeholder, so all the type copies
             // collapse into a single index entry.
-            xpathIndex.tk(val_xpath.Replace("{key}","/"+val_index).ToLower(),val_column.ToLower());
+            xpathIndex.Put(val_xpath.Replace("{key}","/"+val_index).ToLower(),val_column.ToLower());
               
 				}
 			}else if(val_xpath.IndexOf("{rec_dur}")>-1){//special case that returns multiple columns for one recType has been passed
-			  string[] rec_durs=AL.mA(recurrenceDurations,",");//we do this seperately because the rec type is determined from a set of column names, and can grow and shrink
+			  string[] rec_durs=AL.Split(recurrenceDurations,",");//we do this seperately because the rec type is determined from a set of column names, and can grow and shrink
 			  foreach(string recDur in rec_durs){
-		      if(AL.tS(val_column,"Recurrence_StartDate")){
+		      if(AL.EqualsIgnoreCase(val_column,"Recurrence_StartDate")){
             r.yh("fieldname#",recDur+"_"+val_column);
 					}else{
             r.yh("fieldname#",val_column);
@@ -195,7 +195,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
             r.yh("fieldotherxpath#",val_xpath.Replace("{rec_dur}",recDur));
             r.yh("fielduri#",val_uri);
             r.yh("fieldindex#",val_index);
-            xpathIndex.tk(val_xpath.Replace("{key}","/"+val_index).ToLower(),val_column.ToLower());
+            xpathIndex.Put(val_xpath.Replace("{key}","/"+val_index).ToLower(),val_column.ToLower());
 			  }
 			
 			}else{
@@ -203,21 +203,21 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
         r.yh("fieldotherxpath#",val_xpath);
         r.yh("fielduri#",val_uri);
         r.yh("fieldindex#",val_index);
-        xpathIndex.tk(val_xpath.Replace("{key}","/"+val_index).ToLower(),val_column.ToLower());
+        xpathIndex.Put(val_xpath.Replace("{key}","/"+val_index).ToLower(),val_column.ToLower());
 			}
 			}
     }
     
-    if(!AL.fM(filter)){
+    if(!AL.IsNullOrEmpty(filter)){
       r.yh("filter",filter);
     }
-    if(!AL.fM(sortorder)){
+    if(!AL.IsNullOrEmpty(sortorder)){
       r.yh("sortorder",sortorder);
     }
     if(limit>0){
       r.yh("limit",limit+"");
     }
-    if(!AL.fM(select)){
+    if(!AL.IsNullOrEmpty(select)){
       r.yh("select",select);
     }
     r.yh("url",context.nU("server"));
@@ -227,34 +227,34 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     //if a item id is already specified (i.e. select * FROM Appointments WHERE ItemID = 'xxx' execute only that operation and return the result
     //this occurs before applying the next page variable, because this only applies to item searches
     //another gotcha here is that we cannot specify page size and calendar view when doing a request, so we have to apply limits manually
-    if(!AL.fM(context.nU("ItemId")) && includeContent){ //do not apply for findfolders
+    if(!AL.IsNullOrEmpty(context.nU("ItemId")) && includeContent){ //do not apply for findfolders
       includeContent=false;
     }
     if(operation.Equals(getItemOperation) && !includeContent){
-      itemid=AL.fM(context.nU("ItemId"))?this.x(base.c,filter):context.nU("ItemId");
-      if(AL.fM(itemid)){//the find gave no item: a GetItem takes at least one id, so there is nothing to read
+      itemid=AL.IsNullOrEmpty(context.nU("ItemId"))?this.x(base.c,filter):context.nU("ItemId");
+      if(AL.IsNullOrEmpty(itemid)){//the find gave no item: a GetItem takes at least one id, so there is nothing to read
         return;
       }
 		}
 		
     //give preference to the next page, which gets assigned to itemid@id and operattion for the next execute
-    if(!AL.fM(context.nU("rows@next"))){
+    if(!AL.IsNullOrEmpty(context.nU("rows@next"))){
       // rows@next has the form "total|rowIndex|includesLast[|page]". It is produced by u() or L()
       // on the previous pass and drives the resume here.
-      string[] next=AL.OE(context.nU("rows@next"),false,'|');
-      nextpage=AL.tm(next[0], -1);
+      string[] next=AL.Split(context.nU("rows@next"),false,'|');
+      nextpage=AL.ParseInt(next[0], -1);
       
       //do not allow the next page to exceed the limit specified
       if(nextpage>0 && nextpage<limit){
         limit=nextpage;
       }
       
-      rowIndex=AL.tm(next[1], -1);
-      NextPageAlreadySpecified=AL.tH(next[2],operation.Equals(getItemOperation));
+      rowIndex=AL.ParseInt(next[1], -1);
+      NextPageAlreadySpecified=AL.ParseBool(next[2],operation.Equals(getItemOperation));
       r.yh("nextpage", rowIndex+"");
       
       if(includeContent && next.Length>3){//we only have this information where we lie on the services to do it so a findfolders op
-        this.page=AL.Mr(next[3]);
+        this.page=AL.ToInt(next[3]);
         // In content mode the offset sent is derived from the page number: page 2 gives 250.
         r.yh("nextpage", (maxPageSize*(this.page-1))+"");
       }else{
@@ -273,8 +273,8 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
           pageSize=maxPageSize;
       }
       r.yh("pagesize",pageSize+"");
-    }else if(!AL.fM(y.GetConnectionProperty("pagesize"))){
-      pageSize=AL.Mr(y.GetConnectionProperty("pagesize"));
+    }else if(!AL.IsNullOrEmpty(y.GetConnectionProperty("pagesize"))){
+      pageSize=AL.ToInt(y.GetConnectionProperty("pagesize"));
       // With limit 100, pagesize 40 and rowIndex 80, pageSize becomes 20, so the request stops
       // exactly at the limit.
       if(limit>0 && (pageSize+rowIndex)>limit){
@@ -287,7 +287,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 		
     // Nothing is requested when the previous pass finished, the limit is reached, or the computed
     // page size is zero.
-    if(NextPageAlreadySpecified || (limit>0 && rowIndex>=limit) || (pageSize==0 && (includeContent || !AL.fM(y.GetConnectionProperty("pagesize"))))){
+    if(NextPageAlreadySpecified || (limit>0 && rowIndex>=limit) || (pageSize==0 && (includeContent || !AL.IsNullOrEmpty(y.GetConnectionProperty("pagesize"))))){
       return;
     }
     
@@ -297,7 +297,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
       // In content mode a find-item first collects the ids. An empty result ends the query without
       // a second request.
       itemid=this.FindItemIds();
-		  if(AL.fM(itemid)){
+		  if(AL.IsNullOrEmpty(itemid)){
 				return;
 		  }//otherwise use the provided itemid
 		}
@@ -371,7 +371,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 		//now make the call to scan the returned elements - there is always a structure existing before now 
 		string result=value;
 		string typeValue=response.Q(prefix+":"+recurringTypeElements[index]);//find the counterpart xml element 
-	 	if(!AL.fM(typeValue) && StringHelpers.I(typeValue,recurringMasterValues[index])){
+	 	if(!AL.IsNullOrEmpty(typeValue) && StringHelpers.EqualsIgnoreCase(typeValue,recurringMasterValues[index])){
 		 	result=recurringValues[index];
 		}
 		return result;
@@ -385,10 +385,10 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     string pagingOffset="";
     string totalInView="";
     string includesLast="";
-    for(int index=0;index<e.u() && !done;index++){
-      ItemView response=(ItemView)e.B(index);
+    for(int index=0;index<e.Size() && !done;index++){
+      ItemView response=(ItemView)e.Get(index);
       // A response that carries TotalItemsInView is paging metadata, not a row.
-      if(!AL.fM(response.Q("TotalItemsInView"))){
+      if(!AL.IsNullOrEmpty(response.Q("TotalItemsInView"))){
       
         pagingOffset=response.Q("IndexedPagingOffset");
         totalInView=response.Q("TotalItemsInView");
@@ -398,24 +398,24 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 
        //check the schema to ensure it matches the response structure
         ObjectList elements=response.u("ews:*");
-        for(int position=0;position<elements.u();position++){
-          string name=(string)elements.m(position);//the xml items are 4 prefixed 
-          name=StringHelpers.V(name,4);//remove leading ews:
+        for(int position=0;position<elements.Size();position++){
+          string name=(string)elements.Get(position);//the xml items are 4 prefixed 
+          name=StringHelpers.Substring(name,4);//remove leading ews:
           if(columnNames.ContainsKey(name)){
-						string column=(string)columnNames.p(name);
+						string column=(string)columnNames.Get(name);
 						string value="";
             // A repeated element is published as several "column#" values instead of a single
             // value.
             if(response.x(name)>1){
               ObjectList values=response.u(name);
               foreach(var item in values){             
-                  context.Ul(AL.fb(column+"#"),item.ToString());
+                  context.Ul(AL.ColumnOutputName(column+"#"),item.ToString());
               }
             }else{
 	            //as we use a select * - return any with an ex_ prefix also (has been seen coming back where you get the category values back as well as the categories collection
 	            int recurringIndex=ExchangeProcedureBase.m(v,column);
 	            if (recurringIndex > -1) { value = ResolveRecurringValue(recurringIndex, response, "ews", value); } else { value = response.Q("ews:" + name); }            	
-							context.Ul(AL.fb(column),value);
+							context.Ul(AL.ColumnOutputName(column),value);
 						}
           }
         }
@@ -428,7 +428,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
           context.Ul("rows@next",totalItemsInView+"|"+rowIndex+"|"+includesLastItemInRange+"|"+(page+1));//ensure the operation is present, and the next item is to search another folder
         }
 
-        if(AL.tS(base.c,"Calendar_ModifiedOccurrences")){
+        if(AL.EqualsIgnoreCase(base.c,"Calendar_ModifiedOccurrences")){
           context.Ul("itemid",context.nU("ItemId"));//ensure the itemId is persisted
         }
         context.qP();//publish current result
@@ -448,9 +448,9 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 	    string pagingOffset="";
 	    string totalInView="";
 	    string includesLast="";
-		for(int index=0;index<e.u() && !done;index++){
-	      ItemView response=((ItemView)e.B(index));
-	      if(!AL.fM(response.Q("TotalItemsInView"))){
+		for(int index=0;index<e.Size() && !done;index++){
+	      ItemView response=((ItemView)e.Get(index));
+	      if(!AL.IsNullOrEmpty(response.Q("TotalItemsInView"))){
 	      
 	        pagingOffset=response.Q("IndexedPagingOffset");
 	        totalInView=response.Q("TotalItemsInView");
@@ -459,12 +459,12 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 	      }else{
 			//get the names from the response
 			ObjectList names=response.u("*");
-			for(int position=0;position<names.u();position++){
-				string name=(string)names.m(position);
+			for(int position=0;position<names.Size();position++){
+				string name=(string)names.Get(position);
 				// Only names with both a prefix and a path separator can map to an indexed xpath.
 				if (name.Contains("_") && name.Contains(":"))
 				{
-					string prefix=StringHelpers.V(name,0,name.IndexOf(":"));
+					string prefix=StringHelpers.Substring(name,0,name.IndexOf(":"));
 					string key=BuildIndexKey(name,response,names).Replace("_","/").Replace(":","/");
 					if(xpathIndex.ContainsKey(key)){
 						//deal with the odd item within a collection being indexed by id, whilst we normally use name
@@ -473,7 +473,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 						int recurringIndex=ExchangeProcedureBase.m(v,column);
 						if (recurringIndex > -1) { value = ResolveRecurringValue(recurringIndex, response, prefix, value); }
 						context.Ul(
-							AL.fb(column),
+							AL.ColumnOutputName(column),
 							value);
 					}
 				}
@@ -504,29 +504,29 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
       //this is a collection
 		  string keyValue=response.Q(name);
       name=name.Replace("@key","");
-      if(AL.QJ(StringHelpers.V(name,name.LastIndexOf('_')).Replace("_",""))){
-		    name=StringHelpers.V(name,0,name.LastIndexOf("_"));
+      if(AL.IsDigits(StringHelpers.Substring(name,name.LastIndexOf('_')).Replace("_",""))){
+		    name=StringHelpers.Substring(name,0,name.LastIndexOf("_"));
       }
       //cut off the tags suffix and save the remaining string - convert to a base index
       int rows = 0;
-      if(AL.QJ(StringHelpers.V(keyValue,keyValue.Length - 1))){
-        rows=AL.tm(StringHelpers.V(keyValue,keyValue.Length-1),0) - 1;
+      if(AL.IsDigits(StringHelpers.Substring(keyValue,keyValue.Length - 1))){
+        rows=AL.ParseInt(StringHelpers.Substring(keyValue,keyValue.Length-1),0) - 1;
       }
       
       key=name+"["+rows+"]";
       
-    }else if(names.Contains(StringHelpers.V(name,0, name.LastIndexOf('_'))+"@key")){
+    }else if(names.Contains(StringHelpers.Substring(name,0, name.LastIndexOf('_'))+"@key")){
       //this is a previously discovered collection, so append the key found
-      string parentKey=response.Q(StringHelpers.V(name,0, name.LastIndexOf('_'))+"@key").ToLower();
+      string parentKey=response.Q(StringHelpers.Substring(name,0, name.LastIndexOf('_'))+"@key").ToLower();
       //get the base index
-      string baseName=StringHelpers.V(name,0, name.LastIndexOf("_"));
-      if(AL.QJ(StringHelpers.V(baseName,baseName.LastIndexOf('_')).Replace("_",""))){
-        baseName=StringHelpers.V(baseName,0,baseName.LastIndexOf('_'));
+      string baseName=StringHelpers.Substring(name,0, name.LastIndexOf("_"));
+      if(AL.IsDigits(StringHelpers.Substring(baseName,baseName.LastIndexOf('_')).Replace("_",""))){
+        baseName=StringHelpers.Substring(baseName,0,baseName.LastIndexOf('_'));
       } 
      
       // A child of a known collection is keyed as "base/parentKey" followed by the child's own
       // "_suffix".
-      key=baseName+"/"+parentKey+StringHelpers.V(name, name.LastIndexOf('_'));
+      key=baseName+"/"+parentKey+StringHelpers.Substring(name, name.LastIndexOf('_'));
     }else if(names.Contains(name+"@key")){
       //this is also a collection but is supposed to infer a new table 
       //return the special value so it is not parsed again
@@ -543,9 +543,9 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     if(name.Contains("@key") && xpathIndex.ContainsValue(response.Q(name).ToLower())){
       name=name.Replace("@key","");    
       int index=0;
-      if(AL.QJ(StringHelpers.V(name,name.LastIndexOf('_')).Replace("_",""))){
-        index=AL.tm(StringHelpers.V(name,name.LastIndexOf('_')).Replace("_",""),0);
-		    name=StringHelpers.V(name,0,name.LastIndexOf("_"));
+      if(AL.IsDigits(StringHelpers.Substring(name,name.LastIndexOf('_')).Replace("_",""))){
+        index=AL.ParseInt(StringHelpers.Substring(name,name.LastIndexOf('_')).Replace("_",""),0);
+		    name=StringHelpers.Substring(name,0,name.LastIndexOf("_"));
       }
       // Indexed values are stored one-based: a suffix of _0 reads "name#1".
       return response.Q(name+"#"+(++index));
@@ -561,7 +561,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     }else{
       // The column is found through xpathIndex and then columnNames, so the key must match one
       // that was registered in R().
-      return (string)columnNames.p(xpathIndex.E(key));
+      return (string)columnNames.Get(xpathIndex.Get(key));
     }
   
   }
@@ -575,12 +575,12 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
   /// </summary>
   private string FindItemIds(){
     OperationItem request=context.qJ();
-    AL.OW(r, request,false);//we must specify a selection list
+    AL.CopyAttributes(r, request,false);//we must specify a selection list
     request.yh("select", "itemid");
 		OperationItem[] results=context.Ug(new FindItemOperation(),request);
     
-    totalItemsInView=AL.Mr(results[0].nX("totalitemsinview"));
-    includesLastItemInRange=AL.tH(results[0].nX("includeslastiteminrange"),true);
+    totalItemsInView=AL.ToInt(results[0].nX("totalitemsinview"));
+    includesLastItemInRange=AL.ParseBool(results[0].nX("includeslastiteminrange"),true);
     
     TextBuilder ids=new TextBuilder();
     string idColumn="itemid@id";
@@ -600,14 +600,14 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
          }
       }
       foreach(OperationItem result in results){
-        if(AL.fM(result.nX(idColumn)) || (limited && remaining--<=0)){
+        if(AL.IsNullOrEmpty(result.nX(idColumn)) || (limited && remaining--<=0)){
           continue;
         }
-        ids.lq(result.nX(idColumn)).lq(",");
+        ids.Append(result.nX(idColumn)).Append(",");
       }
       // The trailing comma is removed from the joined id list, for example "a,b,".
-      if(ids.T()>0 && ids.f(ids.T()-1)==','){
-        itemids=StringHelpers.C(ids,0,ids.T()-1);
+      if(ids.Length()>0 && ids.CharAt(ids.Length()-1)==','){
+        itemids=StringHelpers.Substring(ids,0,ids.Length()-1);
       }
     
     }else{
@@ -619,11 +619,11 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
   
   public string c(){
     TextBuilder info=new TextBuilder();
-    info.lq("<mirorel:info                     desc='Searches for an entity in Exchange given an entity name.'>");
-    info.lq("<input name='*'               desc='Inputs may vary for various operations.' />");
-    info.lq("<output name='id'             desc='Id of the returned entity.' />");
-    info.lq("<output name='*'              desc='Entities may be returned with many values.' />");
-    info.lq("</mirorel:info>");
+    info.Append("<mirorel:info                     desc='Searches for an entity in Exchange given an entity name.'>");
+    info.Append("<input name='*'               desc='Inputs may vary for various operations.' />");
+    info.Append("<output name='id'             desc='Id of the returned entity.' />");
+    info.Append("<output name='*'              desc='Entities may be returned with many values.' />");
+    info.Append("</mirorel:info>");
 
     string description=info.ToString();
 
@@ -634,7 +634,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     ItemView response=((PublishedItem)result).D();//we need to serialise to a reponses object
     // A Folders query with no ews elements is not added as a row. Every other response is always
     // kept.
-    if(!base.c.ToLower().Equals("folders")||response.u("ews:*").u()>0){//ensure we preserve folder values if we have have got a result - that way we can see that nothing is in them!
+    if(!base.c.ToLower().Equals("folders")||response.u("ews:*").Size()>0){//ensure we preserve folder values if we have have got a result - that way we can see that nothing is in them!
     //search the responses for collections that we wish to simplify for the actual complex datatype collection
     //for recurrence style items, the recurrence object ends up looking like this
     //we have to find the complex structures that become arrays (they do when when there is more than one)
@@ -655,49 +655,49 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 
     // Exactly two recurrence child elements mean one type plus one duration, in either order. The
     // two checks below cover both orders.
-    if(recurrences.u()==2){//this is a complex element with two subsets - i.e. not the array - so would give erroneous data if we shortcut by JUST using indexers 
+    if(recurrences.Size()==2){//this is a complex element with two subsets - i.e. not the array - so would give erroneous data if we shortcut by JUST using indexers 
       //just look for the ones we want
-      string first=recurrences.B(0).ToString().Replace("recurrence_","");
-      string second=recurrences.B(1).ToString().Replace("recurrence_","");
+      string first=recurrences.Get(0).ToString().Replace("recurrence_","");
+      string second=recurrences.Get(1).ToString().Replace("recurrence_","");
 		  
 			if(recurrenceTypes.ToLower().IndexOf(first)>-1 && recurrenceDurations.ToLower().IndexOf(second)>-1){
 				int typeIndex=recurrenceTypes.ToLower().IndexOf(first);
 				int durationIndex=recurrenceDurations.ToLower().IndexOf(second);
 				
-				response.yc("ews:Recurrence_Type",StringHelpers.V(recurrenceTypes,typeIndex,typeIndex+first.Length));
-				response.yc("ews:Recurrence_Duration",StringHelpers.V(recurrenceDurations,durationIndex,durationIndex+second.Length));
+				response.yc("ews:Recurrence_Type",StringHelpers.Substring(recurrenceTypes,typeIndex,typeIndex+first.Length));
+				response.yc("ews:Recurrence_Duration",StringHelpers.Substring(recurrenceDurations,durationIndex,durationIndex+second.Length));
 			}else if(recurrenceTypes.ToLower().IndexOf(second)>-1 && recurrenceDurations.ToLower().IndexOf(first)>-1){
 				int typeIndex=recurrenceTypes.ToLower().IndexOf(second);
 				int durationIndex=recurrenceDurations.ToLower().IndexOf(first);
 				
-				response.yc("ews:Recurrence_Type",StringHelpers.V(recurrenceTypes,typeIndex,typeIndex+second.Length));
-				response.yc("ews:Recurrence_Duration",StringHelpers.V(recurrenceDurations,durationIndex,durationIndex+first.Length));
+				response.yc("ews:Recurrence_Type",StringHelpers.Substring(recurrenceTypes,typeIndex,typeIndex+second.Length));
+				response.yc("ews:Recurrence_Duration",StringHelpers.Substring(recurrenceDurations,durationIndex,durationIndex+first.Length));
 			}
     }
 		
 		if(result.nJ("*:*_recurrence_interval").Length>0){
 			string name=result.nJ("*:*_interval")[0];
-			if(!AL.fM(name)){
+			if(!AL.IsNullOrEmpty(name)){
 				result.yh("ews:Recurrence_Interval",result.nX(name));
 				// The type name is the element name with the 4-character prefix and the
 				// 20-character "_recurrence_interval" suffix removed.
-				result.yh("ews:Recurrence_Type",StringHelpers.V(name, 4, name.Length-20));
+				result.yh("ews:Recurrence_Type",StringHelpers.Substring(name, 4, name.Length-20));
 			}
 		}
 		
 		if(result.nJ("*:*_recurrence_startdate").Length>0){
 			string name=result.nJ("*:*_recurrence_startdate")[0];
-			if(!AL.fM(name)){
+			if(!AL.IsNullOrEmpty(name)){
 				result.yh("ews:Recurrence_StartDate",result.nX(name));
 				// This uses the same trimming as the interval above, with the 21-character
 				// "_recurrence_startdate" suffix.
-				result.yh("ews:Recurrence_Duration",StringHelpers.V(name, 4, name.Length-21));
+				result.yh("ews:Recurrence_Duration",StringHelpers.Substring(name, 4, name.Length-21));
 			}
 		}
 
 		//last parentfoldername
 		string parentFolderName=response.Q("parentfoldername");
-		if(!AL.fM(parentFolderName)){
+		if(!AL.IsNullOrEmpty(parentFolderName)){
 			response.yc("ews:ParentFolderName",parentFolderName);
 		}
 		

@@ -20,18 +20,18 @@ namespace ceo190K  {
 			string[] ids;
 			string idXml = "";
 			string attachmentIdsXml;
-			bool includeMimeContent = AL.tH(O.nU("IncludeMimeContent"), false);
+			bool includeMimeContent = AL.ParseBool(O.nU("IncludeMimeContent"), false);
 			string bodyType = O.nU("BodyType");
 			string attachmentShape = "";
 			string attachmentFolder = O.nU("AttachmentFolder");
 			// Overwrite is true unless set otherwise, so existing files are replaced by default.
-			bool overwrite = AL.tH(O.nU("Overwrite"), true);
+			bool overwrite = AL.ParseBool(O.nU("Overwrite"), true);
 			HttpExchange request;
 			string response, contentType;
 
 			// Use the platform HTTP client
-			if (AL.x()) {
-				AL.mz(input, null);
+			if (AL.IsMacOS()) {
+				AL.UsePlatformHttpClient(input, null);
 				m.xT("UsePlatformHTTPClient=true");
 			}
 			
@@ -42,20 +42,20 @@ namespace ceo190K  {
 			// Commas are used as the separator whenever one is present; otherwise the list is
 			// split on semicolons.
 			separator = attachmentIds.Contains(",") ? "," : ";";
-			ids = AL.OR(attachmentIds, false, separator); // Split the attachment IDs into an array
+			ids = AL.Split(attachmentIds, false, separator); // Split the attachment IDs into an array
 			foreach (String id in ids) {
 				idXml = idXml + "<t:AttachmentId Id=\"" + id + "\"/>\r\n";
 			}
 			attachmentIdsXml = "<AttachmentIds>\r\n" + idXml + "</AttachmentIds>\r\n";
 			// The AttachmentShape element is sent only when MIME content or a body type is asked
 			// for; otherwise the server's default shape is used.
-			if (includeMimeContent || !AL.fM(bodyType)) {
-				attachmentShape = AL.mb("<AttachmentShape>\r\n  <IncludeMimeContent>{0}</IncludeMimeContent>\r\n  <BodyType>{1}</BodyType>\r\n</AttachmentShape>\r\n", new String[] {"" + includeMimeContent, this.GetBodyType(bodyType)});
+			if (includeMimeContent || !AL.IsNullOrEmpty(bodyType)) {
+				attachmentShape = AL.Format("<AttachmentShape>\r\n  <IncludeMimeContent>{0}</IncludeMimeContent>\r\n  <BodyType>{1}</BodyType>\r\n</AttachmentShape>\r\n", new String[] {"" + includeMimeContent, this.GetBodyType(bodyType)});
 			}
 			
 			// Build our SOAP Request XML
 			request = new HttpExchange(m);
-			request.r(AL.mb("<?xml version=\"1.0\" encoding=\"utf-8\"?>\r\n<soap:Envelope xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\"\r\nxmlns:xsd=\"http://www.w3.org/2001/XMLSchema\"\r\nxmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"\r\nxmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\">\r\n  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{3}  </soap:Header>\r\n  <soap:Body>\r\n    <GetAttachment xmlns=\"http://schemas.microsoft.com/exchange/services/2006/messages\"\r\n    xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\">\r\n      {1}      {2}    </GetAttachment>\r\n  </soap:Body>\r\n</soap:Envelope>", new String[] {serverVersion, attachmentIdsXml, attachmentShape, impersonation}));
+			request.r(AL.Format("<?xml version=\"1.0\" encoding=\"utf-8\"?>\r\n<soap:Envelope xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\"\r\nxmlns:xsd=\"http://www.w3.org/2001/XMLSchema\"\r\nxmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"\r\nxmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\">\r\n  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{3}  </soap:Header>\r\n  <soap:Body>\r\n    <GetAttachment xmlns=\"http://schemas.microsoft.com/exchange/services/2006/messages\"\r\n    xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\">\r\n      {1}      {2}    </GetAttachment>\r\n  </soap:Body>\r\n</soap:Envelope>", new String[] {serverVersion, attachmentIdsXml, attachmentShape, impersonation}));
 			
 			response = "";
 			try {
@@ -73,74 +73,74 @@ namespace ceo190K  {
 				// Check if the call was successful or if we encountered an error
 				if (response.IndexOf("NoError") < 0) {
 					String responsePath = "/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage";
-					mappings.j(responsePath + "/ResponseCode", "ResponseCode");
-					mappings.j(responsePath + "/MessageText", "MessageText");
+					mappings.Put(responsePath + "/ResponseCode", "ResponseCode");
+					mappings.Put(responsePath + "/MessageText", "MessageText");
 					parser.o("");
 					parser.P(mappings, responsePath, false);
 					parser.m(response);
 					SimpleList<OperationItem> rows = parser.Y();
-					throw new OperationException("ExchangeError [" + rows.FP(0).nX("ResponseCode") + "]", rows.FP(0).nX("MessageText"));
+					throw new OperationException("ExchangeError [" + rows.Get(0).nX("ResponseCode") + "]", rows.Get(0).nX("MessageText"));
 				}
-				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage@ResponseClass", "ResponseClass");
-				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/ResponseCode", "ResponseCode");
+				mappings.Put("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage@ResponseClass", "ResponseClass");
+				mappings.Put("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/ResponseCode", "ResponseCode");
 
-				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/AttachmentId@Id", "AttachmentId");
-				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/Name", "Name");
-				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/ContentType", "ContentType");
-				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/ContentId", "ContentId");
-				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/ContentLocation", "ContentLocation");
-				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/Size", "Size");
-				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/LastModifiedTime", "LastModifiedTime");
-				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/IsInline", "IsInline");
-				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/IsContactPhoto", "IsContactPhoto");
-				mappings.j("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/Content", "Content");
+				mappings.Put("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/AttachmentId@Id", "AttachmentId");
+				mappings.Put("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/Name", "Name");
+				mappings.Put("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/ContentType", "ContentType");
+				mappings.Put("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/ContentId", "ContentId");
+				mappings.Put("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/ContentLocation", "ContentLocation");
+				mappings.Put("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/Size", "Size");
+				mappings.Put("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/LastModifiedTime", "LastModifiedTime");
+				mappings.Put("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/IsInline", "IsInline");
+				mappings.Put("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/IsContactPhoto", "IsContactPhoto");
+				mappings.Put("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/Content", "Content");
 				parser.P(mappings, "/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment", false);
 				parser.m(response);
 				parser.I();
 
 				
 				// Save attachments to file if requested
-				if (!AL.fM(attachmentFolder)) {
+				if (!AL.IsNullOrEmpty(attachmentFolder)) {
 					string folder = attachmentFolder;
 					// A backslash is added so the folder and file name join correctly.
 					if (!folder.EndsWith("\\")) {
 						folder += '\\';
 					}
-					for (int index = 0; index < parser.Y().f(); index++) {
+					for (int index = 0; index < parser.Y().Size(); index++) {
 						// Only the leaf of the attachment name is kept, so a name that holds a
 						// path cannot write outside the chosen folder.
-						string fileName = GetLeafName(parser.Y().FP(index).nX("ews:name"));
+						string fileName = GetLeafName(parser.Y().Get(index).nX("ews:name"));
 						
 						// Don't overwrite attachments when Overwrite false and file already exists
-						if (!overwrite && AL.Mf(folder + fileName)) {
+						if (!overwrite && AL.FileExists(folder + fileName)) {
 							int dot = fileName.LastIndexOf(".");
 							if (dot < 0) {
 								dot = fileName.Length;
 							}
-							string baseName = StringHelpers.V(fileName, 0, dot);
-							string extension = StringHelpers.V(fileName, dot);
+							string baseName = StringHelpers.Substring(fileName, 0, dot);
+							string extension = StringHelpers.Substring(fileName, dot);
 							int counter = 1;
 							string candidate = baseName + "(" + counter + ")" + extension;
-							while (AL.Mf(folder + candidate) == true) {
+							while (AL.FileExists(folder + candidate) == true) {
 								counter++;
 								candidate = baseName + "(" + counter + ")" + extension;
 							}
 							fileName = candidate;
 						}
 						// The content is decoded before it is written.
-						AL.k(input, AL.fz(parser.Y().FP(index).nX("ews:content")), folder + fileName);
+						AL.WriteFile(input, AL.FromBase64(parser.Y().Get(index).nX("ews:content")), folder + fileName);
 					}
 				}
 			}
 			catch (System.Exception ex) {
-				if (!AL.fM(response) && (response.IndexOf("<s:Fault>") > -1)) {
-					mappings.j("/Envelope/Body/Fault/faultcode", "ResponseCode");
-					mappings.j("/Envelope/Body/Fault/faultstring", "MessageText");
+				if (!AL.IsNullOrEmpty(response) && (response.IndexOf("<s:Fault>") > -1)) {
+					mappings.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
+					mappings.Put("/Envelope/Body/Fault/faultstring", "MessageText");
 					parser.o("");
 					parser.P(mappings, "/Envelope/Body/Fault", false);
 					parser.m(response);
 					SimpleList<OperationItem> rows = parser.Y();
-					ex = new OperationException("ExchangeError [" + rows.FP(0).nX("ResponseCode") + "]", rows.FP(0).nX("MessageText"));
+					ex = new OperationException("ExchangeError [" + rows.Get(0).nX("ResponseCode") + "]", rows.Get(0).nX("MessageText"));
 				}
 				throw new WrappedOperationException(ex);
 			}
@@ -176,13 +176,13 @@ namespace ceo190K  {
 			String bodyType = "";
 			
 			// Valid values are 'Best', 'HTML' or 'Text'. An empty value maps to 'Best'.
-			if (AL.fM(value)) {
+			if (AL.IsNullOrEmpty(value)) {
 				bodyType = "Best";
 			}
-			else if (StringHelpers.I(value, "best")) {
+			else if (StringHelpers.EqualsIgnoreCase(value, "best")) {
 				bodyType = "Best";
 			}
-			else if (StringHelpers.I(value, "html")) {
+			else if (StringHelpers.EqualsIgnoreCase(value, "html")) {
 				bodyType = "HTML";
 			}
 			else {

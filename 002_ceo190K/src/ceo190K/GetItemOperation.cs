@@ -28,11 +28,11 @@ namespace ceo190K
          string AdditionalProperties = "";
          bool notCalendarErrorr = false;
 
-         // When AL.x() holds, the box is passed to AL.mz first and the connection is told to use
+         // When AL.IsMacOS() holds, the box is passed to AL.UsePlatformHttpClient first and the connection is told to use
          // the platform HTTP client, before any request is built.
-         if (AL.x())
+         if (AL.IsMacOS())
          {
-            AL.mz(O, null);
+            AL.UsePlatformHttpClient(O, null);
             m.xT("UsePlatformHTTPClient=true");
          }
 
@@ -40,10 +40,10 @@ namespace ceo190K
          string myitemshape = "IdOnly";
          // An empty includemimecontent input falls back to "true", so MIME content is requested
          // unless the caller asks otherwise.
-         includeMimeContent = (!AL.fM(O.nU("includemimecontent")))
+         includeMimeContent = (!AL.IsNullOrEmpty(O.nU("includemimecontent")))
                      ? O.nU("includemimecontent")
                      : "true";
-         bodyType = AL.tN(O.nU("bodytype"), "Best");
+         bodyType = AL.DefaultIfEmpty(O.nU("bodytype"), "Best");
          isFilterHtmlContent = "true";
          is2010 = "true";
          // Exchange_Online is not sent as a version string of its own; it is mapped to
@@ -58,7 +58,7 @@ namespace ceo190K
          ItemId = getIds(Id);
 
          //check if table is calendar_optionalattendees OR calendar_requiredattendees
-         notCalendarErrorr = AL.tS(O.nU("tablename"), "calendar_optionalattendees") || AL.tS(O.nU("tablename"), "calendar_requiredattendees");
+         notCalendarErrorr = AL.EqualsIgnoreCase(O.nU("tablename"), "calendar_optionalattendees") || AL.EqualsIgnoreCase(O.nU("tablename"), "calendar_requiredattendees");
          // For ordinary tables the extra properties come from Q and are wrapped in an
          // AdditionalProperties element only when Q returns something, so an empty result leaves
          // the shape without that element.
@@ -67,9 +67,9 @@ namespace ceo190K
 
             AdditionalProperties = Q(O);
 
-            if (!AL.fM(AdditionalProperties))
+            if (!AL.IsNullOrEmpty(AdditionalProperties))
             {
-               AdditionalProperties = AL.mb(@"        <t:AdditionalProperties>
+               AdditionalProperties = AL.Format(@"        <t:AdditionalProperties>
 {0}        </t:AdditionalProperties>
 ", new string[] { AdditionalProperties });
             }
@@ -95,7 +95,7 @@ namespace ceo190K
          if (!(platform.Contains("2007")))
          {
 
-            var_IN.r(AL.mb(
+            var_IN.r(AL.Format(
 @"<?xml version=""1.0"" encoding=""utf-8""?>
 <soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""
                xmlns:t=""http://schemas.microsoft.com/exchange/services/2006/types""
@@ -122,7 +122,7 @@ namespace ceo190K
          else
          {
             // Exchange 2007 does not support FilterHtmlContent and ConvertHtmlCodePageToUTF8
-            var_IN.r(AL.mb(
+            var_IN.r(AL.Format(
 @"<?xml version=""1.0"" encoding=""utf-8""?>
 <soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""
                xmlns:t=""http://schemas.microsoft.com/exchange/services/2006/types""
@@ -166,7 +166,7 @@ namespace ceo190K
 
             // For the attendee lookup the raw response is handed back to the caller in the
             // "response" attribute, and no rows are parsed here.
-            if (AL.tH(O.nU("isAttendeesTable"), false))
+            if (AL.ParseBool(O.nU("isAttendeesTable"), false))
             {
                O.Ul("response", fullResponse);
 
@@ -175,7 +175,7 @@ namespace ceo190K
                return;
 
             }
-            if (AL.tS(foldername, "Calendar") || AL.tS(foldername, "Tasks"))
+            if (AL.EqualsIgnoreCase(foldername, "Calendar") || AL.EqualsIgnoreCase(foldername, "Tasks"))
             {
                p(O, foldername, fullResponse);
             }
@@ -183,13 +183,13 @@ namespace ceo190K
             // 2007, 2010, and 2013
             if (!(fullResponse.IndexOf("NoError") >= 0))
             {
-               fieldXPathsByXPath.j("/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage/ResponseCode", "ResponseCode");
-               fieldXPathsByXPath.j("/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage/MessageText", "MessageText");
+               fieldXPathsByXPath.Put("/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage/ResponseCode", "ResponseCode");
+               fieldXPathsByXPath.Put("/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage/MessageText", "MessageText");
                writer.o("");
                writer.P(fieldXPathsByXPath, "/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage", false);
                writer.m(fullResponse);
                SimpleList<OperationItem> responseCodeErrorCnodes = writer.Y() as SimpleList<OperationItem>;
-               throw new OperationException("ExchangeError [" + responseCodeErrorCnodes.FP(0).nX("ResponseCode") + "]", responseCodeErrorCnodes.FP(0).nX("MessageText"));
+               throw new OperationException("ExchangeError [" + responseCodeErrorCnodes.Get(0).nX("ResponseCode") + "]", responseCodeErrorCnodes.Get(0).nX("MessageText"));
 
             }
             int fieldnameCount = O.ni("fieldname");
@@ -211,14 +211,14 @@ namespace ceo190K
                 string fieldKey = O.Un("fieldindex", f_count);
                 string fieldOtherXPath = "";
 
-                // Field names whose last character passes AL.QJ are emitted only when the response
+                // Field names whose last character passes AL.IsDigits are emitted only when the response
                 // holds a matching Entry Key. Each match gets the next positional index, so with
                 // two matching fields the xpaths end in "[0]" and then "[1]".
-                if (AL.QJ(StringHelpers.V(fieldName, fieldName.Length - 1)))
+                if (AL.IsDigits(StringHelpers.Substring(fieldName, fieldName.Length - 1)))
                 {
                   if (fullResponse.Contains("Entry Key=\"" + fieldName + "\""))
                   {
-                     fieldOtherXPath = AL.mA(O.Un("fieldotherxpath", f_count), "[")[0] + "[" + charCount + "]";
+                     fieldOtherXPath = AL.Split(O.Un("fieldotherxpath", f_count), "[")[0] + "[" + charCount + "]";
                      charCount++;
                   }
                   else
@@ -247,7 +247,7 @@ namespace ceo190K
                         }
                         else
                         {
-                           u = inbox.f();
+                           u = inbox.Size();
                            inbox.Add(fieldKey);
 
                         }
@@ -268,7 +268,7 @@ namespace ceo190K
                 if (fieldName.IndexOf("_Aggregate") > -1)
                 {
                     fieldOtherXPath = fieldOtherXPath.Replace("_Aggregate", "");
-                    fieldXPathsByAggregateName.j("/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage" + fieldOtherXPath, "ews:" + fieldName);
+                    fieldXPathsByAggregateName.Put("/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage" + fieldOtherXPath, "ews:" + fieldName);
                     continue;
                 }
 
@@ -277,11 +277,11 @@ namespace ceo190K
                 if (fieldOtherXPath.IndexOf("#") > -1)
                 {
                     fieldOtherXPath = fieldOtherXPath.Replace("#", "");
-                    fieldXPathsByMimeContent.j("/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage" + fieldOtherXPath, "ews:" + fieldName);
+                    fieldXPathsByMimeContent.Put("/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage" + fieldOtherXPath, "ews:" + fieldName);
                     continue;
                 }
 
-             fieldXPathsByXPath.j(
+             fieldXPathsByXPath.Put(
                 "/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage" +
                 fieldOtherXPath, "ews:" + fieldName);
 
@@ -295,7 +295,7 @@ namespace ceo190K
             writer.I(true);
 
 
-            if ( !AL.fM(O.nU("subrepeatelement")))
+            if ( !AL.IsNullOrEmpty(O.nU("subrepeatelement")))
             {
                writer.f("/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage" + O.nU("subrepeatelement"));
             }
@@ -313,15 +313,15 @@ namespace ceo190K
          {
             // A SOAP fault body replaces the caught exception with an ExchangeError built from
             // faultcode and faultstring. Any exception is then wrapped in WrappedOperationException.
-            if ( !AL.fM(fullResponse) && fullResponse.IndexOf("<s:Fault>") > -1)
+            if ( !AL.IsNullOrEmpty(fullResponse) && fullResponse.IndexOf("<s:Fault>") > -1)
             {
-               fieldXPathsByXPath.j("/Envelope/Body/Fault/faultcode", "ResponseCode");
-               fieldXPathsByXPath.j("/Envelope/Body/Fault/faultstring", "MessageText");
+               fieldXPathsByXPath.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
+               fieldXPathsByXPath.Put("/Envelope/Body/Fault/faultstring", "MessageText");
                writer.o("");
                writer.P(fieldXPathsByXPath, "/Envelope/Body/Fault", false);
                writer.m(fullResponse);
                SimpleList<OperationItem> responseCodeErrorCnodes = writer.Y() as SimpleList<OperationItem>;
-               e = new OperationException("ExchangeError [" + responseCodeErrorCnodes.FP(0).nX("ResponseCode") + "]", responseCodeErrorCnodes.FP(0).nX("MessageText"));
+               e = new OperationException("ExchangeError [" + responseCodeErrorCnodes.Get(0).nX("ResponseCode") + "]", responseCodeErrorCnodes.Get(0).nX("MessageText"));
             }
             throw new WrappedOperationException(e);
          }
@@ -338,13 +338,13 @@ namespace ceo190K
       private string getIds(string Id)
       {
          string Result = "";
-         if (!AL.fM(Id))
+         if (!AL.IsNullOrEmpty(Id))
          {
-            string[] ItemIds = AL.OE(Id.Replace("(","").Replace(")", "").Replace("'", ""), true, ',');
+            string[] ItemIds = AL.Split(Id.Replace("(","").Replace(")", "").Replace("'", ""), true, ',');
 
             for (int i = 0; i < ItemIds.Length; i++)
             {
-               Result+= AL.mb(@"        <t:ItemId Id=""{0}"" />
+               Result+= AL.Format(@"        <t:ItemId Id=""{0}"" />
 ", new string[] { ItemIds[i] });
 
             }

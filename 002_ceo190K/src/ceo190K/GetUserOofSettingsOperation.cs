@@ -23,9 +23,9 @@ namespace ceo190K
             // set up variables
 
 
-            if (AL.x())
+            if (AL.IsMacOS())
             {
-                AL.mz(mirorelBox, null);
+                AL.UsePlatformHttpClient(mirorelBox, null);
                 m.xT("UsePlatformHTTPClient=true");
             }
 
@@ -36,7 +36,7 @@ namespace ceo190K
 
             HttpExchange var_IN = new HttpExchange(m);
 
-            var_IN.r(AL.mb(@"<?xml version=""1.0"" encoding=""utf-8""?>
+            var_IN.r(AL.Format(@"<?xml version=""1.0"" encoding=""utf-8""?>
 <soap:Envelope xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"" 
                xmlns:xsd=""http://www.w3.org/2001/XMLSchema"" 
                xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""
@@ -69,10 +69,10 @@ namespace ceo190K
                 // see if there's a response error
                 if (!(responseString.IndexOf("NoError") >= 0))
                 {
-                    fieldXPathsByXPath.j("/Envelope/Body/Fault/detail/ErrorCode", "FaultCode");
-                    fieldXPathsByXPath.j("/Envelope/Body/Fault/faultstring", "FaultString");
-                    fieldXPathsByXPath.j("/Envelope/Body/GetUserOofSettingsResponse/ResponseMessage/ResponseCode", "ResponseCode");
-                    fieldXPathsByXPath.j("/Envelope/Body/GetUserOofSettingsResponse/ResponseMessage/MessageText", "MessageText");
+                    fieldXPathsByXPath.Put("/Envelope/Body/Fault/detail/ErrorCode", "FaultCode");
+                    fieldXPathsByXPath.Put("/Envelope/Body/Fault/faultstring", "FaultString");
+                    fieldXPathsByXPath.Put("/Envelope/Body/GetUserOofSettingsResponse/ResponseMessage/ResponseCode", "ResponseCode");
+                    fieldXPathsByXPath.Put("/Envelope/Body/GetUserOofSettingsResponse/ResponseMessage/MessageText", "MessageText");
                     writer.o("");
                     // The root base path is used here because the two error shapes sit under
                     // different elements.
@@ -81,15 +81,15 @@ namespace ceo190K
                     SimpleList<OperationItem> errorNodes = writer.Y() as SimpleList<OperationItem>;
                     string errorString = "ExchangeError [<code>]";
                     string faultString = "";
-                    OperationItem errorNode = errorNodes.FP(0);
+                    OperationItem errorNode = errorNodes.Get(0);
 
                     // check for Envelope/Body/Fault errors...
-                    if (!AL.fM(errorNode.nX("FaultCode")))
+                    if (!AL.IsNullOrEmpty(errorNode.nX("FaultCode")))
                     {
                         errorString = errorString.Replace("<code>", errorNode.nX("FaultCode"));
                         faultString = errorNode.nX("FaultString");
                     }
-                    else if (!AL.fM(errorNode.nX("ResponseCode")))
+                    else if (!AL.IsNullOrEmpty(errorNode.nX("ResponseCode")))
                     {
                         // or Envelope/Body/GetUserOofSettingsResponse/ResponseMessage errors...
                         errorString = errorString.Replace("<code>", errorNode.nX("ResponseCode"));
@@ -99,12 +99,12 @@ namespace ceo190K
                     throw new OperationException(errorString, faultString);
                 }
 
-                fieldXPathsByXPath.j("/Envelope/Body/GetUserOofSettingsResponse/OofSettings/OofState", "OofState");
-                fieldXPathsByXPath.j("/Envelope/Body/GetUserOofSettingsResponse/OofSettings/ExternalAudience", "ExternalAudience");
-                fieldXPathsByXPath.j("/Envelope/Body/GetUserOofSettingsResponse/OofSettings/Duration/StartTime", "StartTime");
-                fieldXPathsByXPath.j("/Envelope/Body/GetUserOofSettingsResponse/OofSettings/Duration/EndTime", "EndTime");
-                fieldXPathsByXPath.j("/Envelope/Body/GetUserOofSettingsResponse/OofSettings/InternalReply/Message", "InternalReply");
-                fieldXPathsByXPath.j("/Envelope/Body/GetUserOofSettingsResponse/OofSettings/ExternalReply/Message", "ExternalReply");
+                fieldXPathsByXPath.Put("/Envelope/Body/GetUserOofSettingsResponse/OofSettings/OofState", "OofState");
+                fieldXPathsByXPath.Put("/Envelope/Body/GetUserOofSettingsResponse/OofSettings/ExternalAudience", "ExternalAudience");
+                fieldXPathsByXPath.Put("/Envelope/Body/GetUserOofSettingsResponse/OofSettings/Duration/StartTime", "StartTime");
+                fieldXPathsByXPath.Put("/Envelope/Body/GetUserOofSettingsResponse/OofSettings/Duration/EndTime", "EndTime");
+                fieldXPathsByXPath.Put("/Envelope/Body/GetUserOofSettingsResponse/OofSettings/InternalReply/Message", "InternalReply");
+                fieldXPathsByXPath.Put("/Envelope/Body/GetUserOofSettingsResponse/OofSettings/ExternalReply/Message", "ExternalReply");
                 // StartTime and EndTime are read from the Duration element, so they appear in the
                 // row only when the server returns a duration.
                 writer.P(fieldXPathsByXPath, "/Envelope/Body/GetUserOofSettingsResponse/OofSettings", false);
@@ -116,15 +116,15 @@ namespace ceo190K
             {
                 // A SOAP fault found in the response becomes the reported error in place of the
                 // caught exception, with faultcode as the code and faultstring as the text.
-                if (!AL.fM(responseString) && responseString.IndexOf("<s:Fault>") > -1)
+                if (!AL.IsNullOrEmpty(responseString) && responseString.IndexOf("<s:Fault>") > -1)
                 {
-                    fieldXPathsByXPath.j("/Envelope/Body/Fault/faultcode", "ResponseCode");
-                    fieldXPathsByXPath.j("/Envelope/Body/Fault/faultstring", "MessageText");
+                    fieldXPathsByXPath.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
+                    fieldXPathsByXPath.Put("/Envelope/Body/Fault/faultstring", "MessageText");
                     writer.o("");
                     writer.P(fieldXPathsByXPath, "/Envelope/Body/Fault", false);
                     writer.m(responseString);
                     SimpleList<OperationItem> responseCodeErrorCnodes = writer.Y() as SimpleList<OperationItem>;
-                    e = new OperationException("ExchangeError [" + responseCodeErrorCnodes.FP(0).nX("ResponseCode") + "]", responseCodeErrorCnodes.FP(0).nX("MessageText"));
+                    e = new OperationException("ExchangeError [" + responseCodeErrorCnodes.Get(0).nX("ResponseCode") + "]", responseCodeErrorCnodes.Get(0).nX("MessageText"));
                 }
                 throw new WrappedOperationException(e);
             }
@@ -146,7 +146,7 @@ namespace ceo190K
         {
             string a =
                 "<mirorel:info desc='Updates the specified Item on an Exchange Instance.'>" +
-                bY.E("ews") +
+                OperationInputInfo.E("ews") +
                 "<input name=server         desc='The URL to use for connecting to the Exchange server.' required=true />" +
                 "<input name=user           desc='The user to use for authenticating to the Exchange server.' required=false />" +
                 "<input name=password       desc='The password to use for authenticating to the Exchange server.' required=false />" +

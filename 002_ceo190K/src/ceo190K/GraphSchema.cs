@@ -22,15 +22,15 @@ namespace ceo190K {
       output.Ul("other:TableHref", href);
       output.Ul("other:TableKind", kind);
 
-      if (AL.fM(supportsOffset) == false) {
+      if (AL.IsNullOrEmpty(supportsOffset) == false) {
         output.Ul("other:SupportsOffset", supportsOffset);
       }
 
-      if (AL.fM(expansionUrl) == false) {
+      if (AL.IsNullOrEmpty(expansionUrl) == false) {
         output.Ul("other:ExpansionUrl", expansionUrl);
       }
 
-      if (StringHelpers.I(tableName, "EventInstances")) {
+      if (StringHelpers.EqualsIgnoreCase(tableName, "EventInstances")) {
         output.Ul("other:requiredReferenceId", "true");
       }
 
@@ -42,12 +42,12 @@ namespace ceo190K {
     public string c() {
       TextBuilder mirorelEntity = new TextBuilder();
 
-      mirorelEntity.lq("<mirorel:info               desc='Lists the entities in OData.'>");
-      mirorelEntity.lq("<input name='*'         desc='There may be several inputs.' />");
-      mirorelEntity.lq("<output name='name'     desc='The name of the item.' />");
-      mirorelEntity.lq("<output name='href'     desc='The URL to the item.' />");
-      mirorelEntity.lq("<output name='kind'     desc='The kind of item.' />");
-      mirorelEntity.lq("</mirorel:info>");
+      mirorelEntity.Append("<mirorel:info               desc='Lists the entities in OData.'>");
+      mirorelEntity.Append("<input name='*'         desc='There may be several inputs.' />");
+      mirorelEntity.Append("<output name='name'     desc='The name of the item.' />");
+      mirorelEntity.Append("<output name='href'     desc='The URL to the item.' />");
+      mirorelEntity.Append("<output name='kind'     desc='The kind of item.' />");
+      mirorelEntity.Append("</mirorel:info>");
 
       return mirorelEntity.ToString();
     }
@@ -112,9 +112,9 @@ namespace ceo190K {
       djv = (EvdeFen.Sql.SqlParser)input.nn("query");
 
       dju = djv.GetStatement().GetTableName();
-      i = QueryHelpers.p(connection, connection.GetCatalogName(), connection.GetSchemaName(), dju, true, false);
+      i = QueryHelpers.FindTable(connection, connection.GetCatalogName(), connection.GetSchemaName(), dju, true, false);
 
-      C = QueryHelpers.p(connection, dju);
+      C = QueryHelpers.GetTableColumns(connection, dju);
       LoadUserAndGroup(input);
 
       djw = GraphHelpers.E(connection, dju);
@@ -124,24 +124,24 @@ namespace ceo190K {
       }
     }
     public string V(string tableName) {
-      if (AL.tS(tableName, "EventInstances") && s.ContainsKey("eventid")) {
-        return s.E("eventid");
+      if (AL.EqualsIgnoreCase(tableName, "EventInstances") && s.ContainsKey("eventid")) {
+        return s.Get("eventid");
       }
 
       if (s.ContainsKey("id")) {
-        return s.E("id");
+        return s.Get("id");
       }
 
       return null;
     }
     public string D(string tableName) {
       TextBuilder mirorelEntity = new TextBuilder();
-      if (AL.tS(tableName, "EventInstances")) {
-        mirorelEntity.lq("StartDateTime=");
-        mirorelEntity.lq(ServiceDateTime.p(s.E("start_datetime"), false, true).yj(""));
-        mirorelEntity.lq("&EndDateTime=");
-        mirorelEntity.lq(ServiceDateTime.p(s.E("end_datetime"), false, true).yj(""));
-        mirorelEntity.lq("&");
+      if (AL.EqualsIgnoreCase(tableName, "EventInstances")) {
+        mirorelEntity.Append("StartDateTime=");
+        mirorelEntity.Append(ServiceDateTime.Parse(s.Get("start_datetime"), false, true).Format(""));
+        mirorelEntity.Append("&EndDateTime=");
+        mirorelEntity.Append(ServiceDateTime.Parse(s.Get("end_datetime"), false, true).Format(""));
+        mirorelEntity.Append("&");
       }
 
       return mirorelEntity.ToString();
@@ -159,13 +159,13 @@ namespace ceo190K {
             && sqlCriteria.GetRight() is EvdeFen.Sql.SqlValueExpression) {
           string v = ((EvdeFen.Sql.SqlValueExpression)sqlCriteria.GetRight()).Evaluate().GetValueAsString(null);
           if (v != null) {
-            s.tk(((EvdeFen.Sql.SqlGeneralColumn)sqlCriteria.GetLeft()).GetColumnName().ToLower(), v);
+            s.Put(((EvdeFen.Sql.SqlGeneralColumn)sqlCriteria.GetLeft()).GetColumnName().ToLower(), v);
           }
         } else if (sqlCriteria.GetRight() is EvdeFen.Sql.SqlGeneralColumn
             && sqlCriteria.GetLeft() is EvdeFen.Sql.SqlValueExpression) {
           string v = ((EvdeFen.Sql.SqlValueExpression)sqlCriteria.GetLeft()).Evaluate().GetValueAsString(null);
           if (v != null) {
-            s.tk(((EvdeFen.Sql.SqlGeneralColumn)sqlCriteria.GetRight()).GetColumnName().ToLower(), v);
+            s.Put(((EvdeFen.Sql.SqlGeneralColumn)sqlCriteria.GetRight()).GetColumnName().ToLower(), v);
           }
         }
       }
@@ -182,17 +182,17 @@ namespace ceo190K {
     protected internal string m() {
       string result = "";
 
-      if (((C.H("userId") || C.H("groupId")) && AL.fM(userId) == false && !"me".Equals(userId))
-        || AL.fM(groupId) == false) {
+      if (((C.H("userId") || C.H("groupId")) && AL.IsNullOrEmpty(userId) == false && !"me".Equals(userId))
+        || AL.IsNullOrEmpty(groupId) == false) {
 
         useHref = true;
         hrefType = "entityhref";
-        if (AL.fM(groupId) == false) {
+        if (AL.IsNullOrEmpty(groupId) == false) {
           result += "groups/" + groupId + "/";
-        } else if (AL.fM(userId) == false) {
+        } else if (AL.IsNullOrEmpty(userId) == false) {
           result += "users/" + userId + "/";
         }
-      } else if (!noCurrentUser && !AL.tS(dju, "users") && !AL.tS(dju, "groups")) {
+      } else if (!noCurrentUser && !AL.EqualsIgnoreCase(dju, "users") && !AL.EqualsIgnoreCase(dju, "groups")) {
         result += "me/";
       }
       return result;
@@ -216,29 +216,29 @@ namespace ceo190K {
       string result = "";
 
       string entityId = V(dju);
-      if (djw != null && AL.fM(QueryHelpers.Tv(djv.GetSelect().GetCriteria(),
+      if (djw != null && AL.IsNullOrEmpty(QueryHelpers.ColumnValue(djv.GetSelect().GetCriteria(),
           djw.GetColumnName())) == false) {
         referencedColumns.Add(djw.GetColumnName());
-        if (AL.j(i.GetExtraInfo("other:ExpansionUrl"), djw.GetColumnName(), true)) {
+        if (AL.Contains(i.GetExtraInfo("other:ExpansionUrl"), djw.GetColumnName(), true)) {
           result = i.GetExtraInfo("other:ExpansionUrl")
             .Replace("{" + djw.GetColumnName() + "}",
-              QueryHelpers.Tv(djv.GetSelect().GetCriteria(), djw.GetColumnName()));
+              QueryHelpers.ColumnValue(djv.GetSelect().GetCriteria(), djw.GetColumnName()));
 
           hrefType = "entityhref";
           useHref = true;
         }
       } else if (djw != null &&
-        AL.fM(QueryHelpers.Tv(djv.GetSelect().GetCriteria(),djw.GetColumnName())) == true &&
-        AL.tH(i.GetExtraInfo("other:requiredReferenceId"), false)) {
+        AL.IsNullOrEmpty(QueryHelpers.ColumnValue(djv.GetSelect().GetCriteria(),djw.GetColumnName())) == true &&
+        AL.ParseBool(i.GetExtraInfo("other:requiredReferenceId"), false)) {
         throw GraphResources.K("500", "Column {0} is required", djw.GetColumnName());
       } else {
         result = dju.ToLower();
       }
 
-      if (AL.fM(entityId) == false) {
+      if (AL.IsNullOrEmpty(entityId) == false) {
         string sr;
         hrefType = "id";
-        if (AL.tS(dju, "EventInstances")) {
+        if (AL.EqualsIgnoreCase(dju, "EventInstances")) {
           if (s.ContainsKey("start_datetime") == false) {
             throw GraphResources.K("500", "Column {0} is required", "Start_DateTime");
           }
@@ -266,9 +266,9 @@ namespace ceo190K {
         EvdeFen.Sql.SqlCollection<EvdeFen.Sql.SqlColumn> cols = djv.GetStatement().GetColumns(djw.GetColumnName(), djw.GetColumnAlias());
         if (cols.Size() == 1) {
           string v = cols.Get(0).IsValueNull() ? "" : cols.Get(0).GetValueExpr().Evaluate().GetValueAsString("");
-          if (AL.fM(v) == false) {
-            result = AL.Oy(i.GetExtraInfo("other:ExpansionUrl"), "{" + djw.GetColumnName() + "}", v);
-            result = AL.Oy(result, "/" + dju.ToLower(), "");
+          if (AL.IsNullOrEmpty(v) == false) {
+            result = AL.Replace(i.GetExtraInfo("other:ExpansionUrl"), "{" + djw.GetColumnName() + "}", v);
+            result = AL.Replace(result, "/" + dju.ToLower(), "");
           }
         }
       }
@@ -276,9 +276,9 @@ namespace ceo190K {
       return result;
     }
     private string BuildUpdatePath() {
-      if (AL.fM(recordId)) {
-        if (AL.fM(QueryHelpers.Tv(djv.GetStatement().GetCriteria(), "Id")) == false) {
-          recordId = QueryHelpers.Tv(djv.GetStatement().GetCriteria(), "Id");
+      if (AL.IsNullOrEmpty(recordId)) {
+        if (AL.IsNullOrEmpty(QueryHelpers.ColumnValue(djv.GetStatement().GetCriteria(), "Id")) == false) {
+          recordId = QueryHelpers.ColumnValue(djv.GetStatement().GetCriteria(), "Id");
         } else {
           throw GraphResources.K("500", "Column {0} is required", "Id");
         }
@@ -288,7 +288,7 @@ namespace ceo190K {
     }
 
     protected internal override void eq(EvdeFen.Sql.ColumnInfo column, string name, TextBuilder builder, SimpleList<string> values) {
-      if (!(AL.fM(column.GetExtraInfo("References")) && AL.fM(column.GetReference()))) {
+      if (!(AL.IsNullOrEmpty(column.GetExtraInfo("References")) && AL.IsNullOrEmpty(column.GetReference()))) {
         return;
       }
       base.eq(column, name, builder, values);
@@ -300,19 +300,19 @@ namespace ceo190K {
       ExchangeDataConnection connection = (ExchangeDataConnection)input.nn("connection");
       noCurrentUser = GraphSignIn.r(connection);
 
-      if (noCurrentUser && C.H("userId") && AL.fM(input.nU("userid")) && AL.fM(connection.GetConnectionProperty("UserId"))) {
+      if (noCurrentUser && C.H("userId") && AL.IsNullOrEmpty(input.nU("userid")) && AL.IsNullOrEmpty(connection.GetConnectionProperty("UserId"))) {
         throw GraphResources.K("500", "Required Input or Connection Property: [{0}] is missing, or not supported by this query.", "UserId");
       }
 
       if (djv.GetStatementType() == EvdeFen.Sql.StatementType.SELECT) {
-        userId = QueryHelpers.Tv(djv.GetSelect().GetCriteria(), "UserId");
-        groupId = QueryHelpers.Tv(djv.GetSelect().GetCriteria(), "GroupId");
+        userId = QueryHelpers.ColumnValue(djv.GetSelect().GetCriteria(), "UserId");
+        groupId = QueryHelpers.ColumnValue(djv.GetSelect().GetCriteria(), "GroupId");
       } else {
         userId = input.nU("userId");
         groupId = input.nU("groupId");
       }
 
-      if (AL.fM(userId) && AL.fM(groupId)) {
+      if (AL.IsNullOrEmpty(userId) && AL.IsNullOrEmpty(groupId)) {
         userId = connection.GetConnectionProperty("UserId");
         groupId = connection.GetConnectionProperty("GroupId");
       }
@@ -334,7 +334,7 @@ namespace ceo190K {
     private string tableKind = "";
     private bool useHref = false;
     public string[] j() {
-      return referencedColumns.Q();
+      return referencedColumns.ToArray();
     }
 
     private SimpleList<string> referencedColumns = new SimpleList<string>();
@@ -388,10 +388,10 @@ namespace ceo190K {
       }
 
       SimpleList<DependencyFilterDataAccess.TableDependency> theTable = ay(tableName);
-      if (theTable != null && theTable.f() > 0) {
+      if (theTable != null && theTable.Size() > 0) {
         bool theResult = false;
 
-        using (ICursor<DependencyFilterDataAccess.TableDependency> current = theTable.C()) {
+        using (ICursor<DependencyFilterDataAccess.TableDependency> current = theTable.GetCursor()) {
           while (current.MoveNext()) {
             if (IsFilteredFor(alias, current.Current.K)) {
               theResult = true;
@@ -402,26 +402,26 @@ namespace ceo190K {
 
 
         if (theResult == false) {
-          DependencyFilterDataAccess.TableDependency qm = theTable.FP(0);
+          DependencyFilterDataAccess.TableDependency qm = theTable.Get(0);
 
           TextBuilder sb = new TextBuilder();
-          if (AL.fM(qm.x)) {
-            sb.lq("Select * From Dummy {4}");
-          } else if (qm.A != null && AL.fM(i.GetConnectionProperty(qm.A)) == false) {
-            sb.lq("Select * From Dummy WHERE {0}.{1} IN ('").lq(i.GetConnectionProperty(qm.A).Replace("'", "''").Replace("{", "{{").Replace("}", "}}")).lq("')");
+          if (AL.IsNullOrEmpty(qm.x)) {
+            sb.Append("Select * From Dummy {4}");
+          } else if (qm.A != null && AL.IsNullOrEmpty(i.GetConnectionProperty(qm.A)) == false) {
+            sb.Append("Select * From Dummy WHERE {0}.{1} IN ('").Append(i.GetConnectionProperty(qm.A).Replace("'", "''").Replace("{", "{{").Replace("}", "}}")).Append("')");
           } else if (qm.i != null && qm.i.Length > 0) {
-            sb.lq("Select * From Dummy WHERE {0}.{1} IN (");
+            sb.Append("Select * From Dummy WHERE {0}.{1} IN (");
             for (int index = 0; index < qm.i.Length; index++) {
-              sb.lq((index == 0 ? "" : ",")).lq("'" + AL.tN(qm.i[index], "").Replace("'", "''").Replace("{", "{{").Replace("}", "}}") + "'");
+              sb.Append((index == 0 ? "" : ",")).Append("'" + AL.DefaultIfEmpty(qm.i[index], "").Replace("'", "''").Replace("{", "{{").Replace("}", "}}") + "'");
 
             }
-            sb.lq(")");
+            sb.Append(")");
           } else {
-            sb.lq(
+            sb.Append(
               "Select * From Dummy WHERE {0}.{1} IN (SELECT {2}.{3} FROM {2} {4})");
           }
 
-          string sql = AL.mb(sb.ToString(), alias, qm.K, qm.x, qm.r, AL.tN(qm.S, ""));
+          string sql = AL.Format(sb.ToString(), alias, qm.K, qm.x, qm.r, AL.DefaultIfEmpty(qm.S, ""));
 
           EvdeFen.Sql.SqlParser selp = EvdeFen.Sql.SqlParser.Parse(sql);
 
@@ -465,7 +465,7 @@ namespace ceo190K {
               filter.j(value.Evaluate().GetValueAsString(null));
               filter.H(column.GetTable());
               filter.S(comparison);
-              dke.tk(filter.Y().ToLower(), filter);
+              dke.Put(filter.Y().ToLower(), filter);
             }
           }
         }
@@ -476,13 +476,13 @@ namespace ceo190K {
       return comparison == EvdeFen.Sql.ComparisonType.EQUAL || comparison == EvdeFen.Sql.ComparisonType.IN;
     }
     private bool IsFilteredFor(string alias, string columnName) {
-      ColumnCondition theColumn = dke.E(AL.tN(columnName, "").ToLower());
+      ColumnCondition theColumn = dke.Get(AL.DefaultIfEmpty(columnName, "").ToLower());
       bool theResult;
 
       if (theColumn == null) {
         theResult = false;
       } else {
-        theResult = (theColumn.T() == null) || AL.tS(theColumn.T().GetAlias(), alias);
+        theResult = (theColumn.T() == null) || AL.EqualsIgnoreCase(theColumn.T().GetAlias(), alias);
       }
       return theResult;
     }
@@ -532,7 +532,7 @@ namespace ceo190K {
 
         if (RequiresDependency(columnInfo, statement)) {
           DependencyFilterDataAccess.TableDependency qm = new DependencyFilterDataAccess.TableDependency(columnInfo.GetColumnName(),
-                      AL.mt(columnInfo.GetExtraInfo("References"), '.')[0], "Id");
+                      AL.SplitTrimmed(columnInfo.GetExtraInfo("References"), '.')[0], "Id");
           Q(qm);
           result.Add(qm);
           dependencyAdded = true;
@@ -549,14 +549,14 @@ namespace ceo190K {
       bool gv = queryStatement.GetCriteria() == null || !dke.ContainsKey(column.GetColumnName().ToLower());
 
       for (int index = 0; index < directTables.Length; index++) {
-        if (AL.tS(queryStatement.GetTableName(), directTables[index])) {
+        if (AL.EqualsIgnoreCase(queryStatement.GetTableName(), directTables[index])) {
           return gv;
         }
       }
 
-      bool c1 = !dependencyAdded && AL.tH(column.GetExtraInfo("other:reflectvalue"), false);
+      bool c1 = !dependencyAdded && AL.ParseBool(column.GetExtraInfo("other:reflectvalue"), false);
       bool c2 = (queryStatement.GetColumns(column.GetColumnName(), column.GetColumnAlias()).Size() != 0);
-      bool c3 = AL.tH(connection.GetConnectionProperty("alwaysrequesttabledependencies"), false);
+      bool c3 = AL.ParseBool(connection.GetConnectionProperty("alwaysrequesttabledependencies"), false);
       return column != null && c1 && (c2 || c3) && gv;
     }
     public void Q(DependencyFilterDataAccess.TableDependency reference) {
@@ -565,11 +565,11 @@ namespace ceo190K {
       for (int index = 0; index < theArray.Length; index++) {
         string property = theArray[index];
         if (dke.ContainsKey(property.ToLower())
-            || AL.fM(connection.GetConnectionProperty(property)) == false) {
-          string value = AL.fM(connection.GetConnectionProperty(property))
-            ? QueryHelpers.Tv(statement.GetCriteria(), property) : connection.GetConnectionProperty(property);
+            || AL.IsNullOrEmpty(connection.GetConnectionProperty(property)) == false) {
+          string value = AL.IsNullOrEmpty(connection.GetConnectionProperty(property))
+            ? QueryHelpers.ColumnValue(statement.GetCriteria(), property) : connection.GetConnectionProperty(property);
 
-          reference.S = "WHERE " + property + "='" + AL.tN(value, "").Replace("'", "''") + "'";
+          reference.S = "WHERE " + property + "='" + AL.DefaultIfEmpty(value, "").Replace("'", "''") + "'";
 
           break;
         }
@@ -584,15 +584,15 @@ namespace ceo190K {
 
     protected internal GraphResources() {
       translations = new TypedHashtable<string, string>();
-      translations.tk("Column {0} is required", "");
-      translations.tk("Operator {0} not supported", "");
+      translations.Put("Column {0} is required", "");
+      translations.Put("Operator {0} not supported", "");
     }
     public string v(string language, string message) {
       string result = message;
 
       if (language.Equals(MessageLanguage.asi)) {
-        string theReplace = translations.E(message);
-        if (AL.fM(theReplace) == false) {
+        string theReplace = translations.Get(message);
+        if (AL.IsNullOrEmpty(theReplace) == false) {
           result = theReplace;
         }
       }
@@ -618,7 +618,7 @@ namespace ceo190K {
       bool result = true;
 
       if (column is SqlFormulaColumn &&
-          AL.tS(column.GetColumnName(), "count")) {
+          AL.EqualsIgnoreCase(column.GetColumnName(), "count")) {
         result = false;
       } else {
         result = base.Ub(column);
@@ -628,14 +628,14 @@ namespace ceo190K {
     }
 
     protected internal override bool Uh(EvdeFen.Sql.SqlExpression expression) {
-      if (AL.tS(p.GetName(), "EventInstances")) {
+      if (AL.EqualsIgnoreCase(p.GetName(), "EventInstances")) {
         return false;
       }
 
       return base.Uh(expression);
     }
     protected internal override bool Un(EvdeFen.Sql.SqlOrderSpec orderSpec) {
-      if (AL.tS(p.GetName(), "EventInstances")) {
+      if (AL.EqualsIgnoreCase(p.GetName(), "EventInstances")) {
         return false;
       }
 
@@ -669,8 +669,8 @@ namespace ceo190K {
 
         this.SplitByColumnValues(query);
 
-        if (splitQueries.f() > 0) {
-          theResult = splitQueries.m(typeof(EvdeFen.Sql.SQLQuery));
+        if (splitQueries.Size() > 0) {
+          theResult = splitQueries.ToArray(typeof(EvdeFen.Sql.SQLQuery));
           splitQueries.Clear();
         }
 
@@ -691,7 +691,7 @@ namespace ceo190K {
 
         if (criteria != null) {
           //there may be several assignable fields
-          string[] arrayOfStrings = m.E(i);
+          string[] arrayOfStrings = m.Get(i);
 
           for (int index = 0; index < arrayOfStrings.Length; index++) {
             //loop .. for each column to assign
@@ -702,11 +702,11 @@ namespace ceo190K {
             if (K > 0) {
               QueryHelpers.H(criteria, columnValues, theCol, K);
             } else {
-              QueryHelpers.D(criteria, columnValues, theCol);
+              QueryHelpers.ColumnValues(criteria, columnValues, theCol);
             }
 
-            if (columnValues.f() > 0) {
-              using (ICursor<string> current = columnValues.C()) {
+            if (columnValues.Size() > 0) {
+              using (ICursor<string> current = columnValues.GetCursor()) {
                 while (current.MoveNext()) {
                   string theValue = current.Current;
 
@@ -719,7 +719,7 @@ namespace ceo190K {
 
                     splitQueries.Add(new EvdeFen.Sql.SQLQuery(sqlp, 1));
                   } catch (System.Exception ex) {
-                    throw new OperationException("", AL.QK(ex));
+                    throw new OperationException("", AL.ErrorMessage(ex));
                   }
                 }
               }
@@ -739,26 +739,26 @@ namespace ceo190K {
       try {
         goi.Modify(parser);
       } catch (System.Exception ey) {
-        throw new OperationException("", AL.QK(ey));
+        throw new OperationException("", AL.ErrorMessage(ey));
       }
     }
   }
 
   internal class GraphQuerySlicer : QuerySlicerBase {
     public override void gk() {
-      m.tk("events", new string[]{"calendarId"});
-      m.tk("calendars", new string[] {"calendarGroupId"});
-      m.tk("messages", new string[] {"parentFolderId"});
+      m.Put("events", new string[]{"calendarId"});
+      m.Put("calendars", new string[] {"calendarGroupId"});
+      m.Put("messages", new string[] {"parentFolderId"});
 
-      m.tk("messageattachments", new string[] {"messageId"});
-      m.tk("eventattachments", new string[] {"eventId"});
+      m.Put("messageattachments", new string[] {"messageId"});
+      m.Put("eventattachments", new string[] {"eventId"});
     }
   }
   internal class GraphReplyToMessageProcedure : GraphJsonProcedure {
     public override void gs() {
       string url = w.nX("url");
       string Comment = w.nX("Comment");
-      bool toAll = AL.tH(w.nX("toAll"), false);
+      bool toAll = AL.ParseBool(w.nX("toAll"), false);
       string MessageId = w.nX("MessageId");
       string json = "{\"comment\":\"" + EscapeJson(Comment) + "\"}";
       
@@ -789,22 +789,22 @@ namespace ceo190K {
       string url = w.nX("url");
       string responseType = w.nX("ResponseType");
       string eventId = w.nX("EventId");
-      bool sendResponse = AL.tH(w.nX("SendResponse"), true);
+      bool sendResponse = AL.ParseBool(w.nX("SendResponse"), true);
       string comment = w.nX("Comment");
 
-      if (AL.fM(eventId)) {
+      if (AL.IsNullOrEmpty(eventId)) {
         throw GraphResources.K("500", "Column {0} is required", "EventId");
       }
 
-      if (AL.tS(responseType, "Accept")) {
+      if (AL.EqualsIgnoreCase(responseType, "Accept")) {
         responseType = "accept";
-      } else if (AL.tS(responseType, "Decline")) {
+      } else if (AL.EqualsIgnoreCase(responseType, "Decline")) {
         responseType = "decline";
       } else {
         throw GraphResources.K("500", "This response type is not valid: '{0}'. Allowed responses are: Accept, Decline.", responseType);
       }
       string json = "{\"sendResponse\":" + (sendResponse ? "true" : "false");
-      json += AL.fM(comment) ? "}" : ", \n \"comment\": \"" + EscapeJson(comment) + "\" }";
+      json += AL.IsNullOrEmpty(comment) ? "}" : ", \n \"comment\": \"" + EscapeJson(comment) + "\" }";
       
       g = url + O + "events/" + Uri.EscapeDataString(eventId) + "/" + responseType;
       M = json;

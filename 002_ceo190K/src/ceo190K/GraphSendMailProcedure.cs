@@ -18,12 +18,12 @@ namespace ceo190K
             String x = w.nX("url");
             /// Build JSON to send email
             String idv = w.nX("Id");
-            String AttachmentsJSONv = AL.tN(w.nX("Attachments"), "");
-            Boolean fe = AL.fM(w.nX("FileName"));
+            String AttachmentsJSONv = AL.DefaultIfEmpty(w.nX("Attachments"), "");
+            Boolean fe = AL.IsNullOrEmpty(w.nX("FileName"));
             if (!fe)
             {
                 String FileAttachment = w.nX("FileName") + ",";
-                fe = AL.fM(w.nX("LocalFile"));
+                fe = AL.IsNullOrEmpty(w.nX("LocalFile"));
                 if (!fe)
                 {
                     FileAttachment += "@" + w.nX("LocalFile");
@@ -40,12 +40,12 @@ namespace ceo190K
 
             JsonPathWriter FormatJSON = new JsonPathWriter();
             FormatJSON.B(false);
-            fe = !AL.fM(idv);
+            fe = !AL.IsNullOrEmpty(idv);
             if (!fe)
             {
             for (int i = 0; i < fin.Length; i++)
             {
-                fe = AL.fM(w.nX(fin[i]));
+                fe = AL.IsNullOrEmpty(w.nX(fin[i]));
                 if (!fe)
                 {
                     String val = w.nX(fin[i]);
@@ -53,40 +53,40 @@ namespace ceo190K
                     fe = !fin[i].Equals("ToRecipients");
                     if (!fe)
                     {
-                        String[] arr = AL.mA(w.nX(fin[i]), ";");
+                        String[] arr = AL.Split(w.nX(fin[i]), ";");
                         val = "[";
                         foreach (String s in arr)
                         {
                             val = val + "{ \"emailAddress\": { \"address\" : \"" + s + "\" } }" + ",";
                         }
                         val = val + "]";
-                        FormatJSON.C("/json/Message/" + mapped[i], val, JsonNode.F, false);
+                        FormatJSON.C("/json/Message/" + mapped[i], val, JsonNode.LiteralKind, false);
                     }
                     else
                     {
-                        FormatJSON.C("/json/Message/" + mapped[i], val, JsonNode.w, false);
+                        FormatJSON.C("/json/Message/" + mapped[i], val, JsonNode.StringKind, false);
                     }
                 }
             }
 
-            fe = AL.fM(AttachmentsJSONv);
+            fe = AL.IsNullOrEmpty(AttachmentsJSONv);
             if (!fe)
             {
-                String[] arrV = AL.mA(AttachmentsJSONv, ";");
+                String[] arrV = AL.Split(AttachmentsJSONv, ";");
                 String attJSON = "[";
                 foreach (String s in arrV)
                 {
-                    fe = AL.fM(s);
+                    fe = AL.IsNullOrEmpty(s);
                     if (!fe)
                     {
-                        String[] arrA = AL.mA(s, ",");
+                        String[] arrA = AL.Split(s, ",");
                         attJSON = attJSON + "{ \"@odata.type\": \"#Microsoft.OutlookServices.FileAttachment\", \"Name\": \"" + arrA[0] + "\", \"ContentBytes\": \"";
                         fe = !arrA[1].StartsWith("@");
                         if (!fe)
                         {
                             String file = arrA[1].Substring(1);
-                            Byte[] FileBytes = AL.T((IByteSource)AL.A(dcy, file));
-                            attJSON = attJSON + AL.fN(FileBytes);
+                            Byte[] FileBytes = AL.ReadAllBytes((IByteSource)AL.FileSource(dcy, file));
+                            attJSON = attJSON + AL.ToBase64(FileBytes);
                         }
                         else
                         {
@@ -97,7 +97,7 @@ namespace ceo190K
                     }
                 }
                 attJSON = attJSON + "]";
-                FormatJSON.C("/json/Message/Attachments", attJSON, JsonNode.F, false);
+                FormatJSON.C("/json/Message/Attachments", attJSON, JsonNode.LiteralKind, false);
             }
 
             this.g = x + O + "sendMail";

@@ -18,7 +18,7 @@ namespace ceo190K
             String x = w.nX("url");
             /// Build the request for the SnoozeEventReminder method
             String EventId = w.nX("EventId");
-            if (AL.fM(EventId))
+            if (AL.IsNullOrEmpty(EventId))
             {
                 Object[] args;
                 
@@ -28,15 +28,15 @@ namespace ceo190K
 
             String localTime = w.nX("dateTime");
             String timeZone = w.nX("timeZone");
-            if (AL.fM(localTime) || AL.fM(timeZone))
+            if (AL.IsNullOrEmpty(localTime) || AL.IsNullOrEmpty(timeZone))
             {
                 Object[] args;
                 
                 args = new Object[] { "DateTime and TimeZone" };
                 throw GraphResources.K("500", "Columns {0} are required", args);
             }
-            ServiceDateTime prompt = ServiceDateTime.j(localTime);
-            localTime = prompt.yj("");
+            ServiceDateTime prompt = ServiceDateTime.Parse(localTime);
+            localTime = prompt.Format("");
             String content = "{ \n \"newReminderTime\": { \n \"dateTime\": \" " + localTime + "\", \n \"timeZone\": \"" + timeZone + "\" \n }\n}";
 
             this.g = x + O + "events/" + EventId + "/snoozeReminder";

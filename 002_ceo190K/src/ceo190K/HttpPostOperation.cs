@@ -19,16 +19,16 @@ namespace ceo190K {
 		}
 		protected override void ct(OperationContext context) {
 			string method = context.nU("method");
-			bool check = !AL.tL(method, "POST") || !AL.x();
+			bool check = !AL.EqualsIgnoreCase(method, "POST") || !AL.IsMacOS();
 			if (!check) {
-				AL.mz(context, null);
+				AL.UsePlatformHttpClient(context, null);
 			}
 
 			this.u = context;
 			HttpRequestSettings request = HttpOperationHelpers.r(context);
 			HttpExchange client = new HttpExchange(request);
 			string postData = context.nU("postdata");
-			check = !AL.fM(postData);
+			check = !AL.IsNullOrEmpty(postData);
 			if (!check) {
 				postData = context.nU("putdata");
 			}
@@ -36,7 +36,7 @@ namespace ceo190K {
 			string contentType = context.nU("contenttype");
 			string version = context.nU("version");
 			TextBuilder body = new TextBuilder();
-			check = !AL.fM(postData);
+			check = !AL.IsNullOrEmpty(postData);
 			if (!check) {
 				check = context.ni("paramname") <= 0;
 				if (!check) {
@@ -47,7 +47,7 @@ namespace ceo190K {
 						throw new WrappedOperationException("Mismatch between the paramname and paramvalue parameters.");
 					}
 
-					bool formData = AL.tS(context.nU("formencoding"), "FORMDATA");
+					bool formData = AL.EqualsIgnoreCase(context.nU("formencoding"), "FORMDATA");
 					check = !formData;
 					if (!check) {
 						request.xe("MULTIPARTFORMDATA");
@@ -61,7 +61,7 @@ namespace ceo190K {
 							check = !value.StartsWith("file:///");
 							if (!check) {
 								try {
-									client.Q(name, AL.T((IByteSource)new FileByteSource(StringHelpers.V(value, "file:///".Length))));
+									client.Q(name, AL.ReadAllBytes((IByteSource)new FileByteSource(StringHelpers.Substring(value, "file:///".Length))));
 								}
 								catch (Exception ) {
 									throw new WrappedOperationException("Unable to open the file.");
@@ -79,17 +79,17 @@ namespace ceo190K {
 
 							check = index <= 0;
 							if (!check) {
-								body.lq("&");
+								body.Append("&");
 							}
 
-							body.lq(name);
-							body.lq("=");
-							check = AL.fM(version) || !version.Equals("1.0");
+							body.Append(name);
+							body.Append("=");
+							check = AL.IsNullOrEmpty(version) || !version.Equals("1.0");
 							if (!check) {
-								body.lq(AL.fO(value));
+								body.Append(AL.PercentEncode(value));
 							}
 							else {
-								body.lq(AL.ff(value));
+								body.Append(AL.EscapeUrl(value));
 							}
 						}
 					}
@@ -98,17 +98,17 @@ namespace ceo190K {
 			else {
 				check = !postData.StartsWith("file://");
 				if (!check) {
-					check = !AL.fM(contentType);
+					check = !AL.IsNullOrEmpty(contentType);
 					if (!check) {
-						contentType = GuessContentType(StringHelpers.V(postData, 7));
+						contentType = GuessContentType(StringHelpers.Substring(postData, 7));
 					}
 
-					body.lq(postData);
+					body.Append(postData);
 				}
 				else {
-					check = !AL.fM(contentType);
+					check = !AL.IsNullOrEmpty(contentType);
 					if (!check) {
-						check = !AL.tL(method, "POST");
+						check = !AL.EqualsIgnoreCase(method, "POST");
 						if (!check) {
 							contentType = "application/x-www-form-urlencoded";
 						}
@@ -119,30 +119,30 @@ namespace ceo190K {
 
 					check = !contentType.Equals("application/x-www-form-urlencoded");
 					if (!check) {
-						check = AL.fM(version) || !version.Equals("1.0");
+						check = AL.IsNullOrEmpty(version) || !version.Equals("1.0");
 						if (!check) {
-							body.lq(AL.fO(postData));
+							body.Append(AL.PercentEncode(postData));
 						}
 						else {
-							body.lq(AL.ff(postData));
+							body.Append(AL.EscapeUrl(postData));
 						}
 					}
 					else {
-						body.lq(postData);
+						body.Append(postData);
 					}
 				}
 			}
 
-			check = body.T() <= 0;
+			check = body.Length() <= 0;
 			if (!check) {
 				client.r(body.ToString());
 			}
 
-			check = AL.fM(version) || !version.Equals("1.0") && !version.Equals("2.0");
+			check = AL.IsNullOrEmpty(version) || !version.Equals("1.0") && !version.Equals("2.0");
 			if (!check) {
 				OAuthRequestSettings oauth = OAuthRequestSettings.js(context);
 				oauth.Pw(contentType);
-				check = body.T() <= 0;
+				check = body.Length() <= 0;
 				if (!check) {
 					oauth.Pt(client.p());
 				}
@@ -168,7 +168,7 @@ namespace ceo190K {
 			context.Uw(method + " to " + context.nU("url"), content);
 		}
 		private static string GuessContentType(string path) {
-			string extension = AL.MP(AL.tN(AL.MM(path), ""));
+			string extension = AL.ToLower(AL.DefaultIfEmpty(AL.FileExtension(path), ""));
 			string type;
 			bool check = !extension.Equals(".txt");
 			if (!check) {

@@ -81,7 +81,7 @@ namespace ceo190K {
 
 		public virtual void K(OrderedNameMap columns) {
 			amc = this.W(columns, B);
-			I = columns != null && columns.o() > 0;
+			I = columns != null && columns.Size() > 0;
 		}
 
 		public virtual void M(string text) {
@@ -90,7 +90,7 @@ namespace ceo190K {
 				if (h.X() == NoValueMode)
 					q = null;
 				else if (h.X() == DecodeValueMode)
-					q = AL.tz(text, true);
+					q = AL.JsonUnescape(text, true);
 				else
 					q = text;
 				if (!structure.j())
@@ -184,7 +184,7 @@ namespace ceo190K {
 						structure.T();
 						return;
 					}
-				} else if (!AL.fM(token) && (h.X() == FirstFlatMode || h.X() == SecondFlatMode)) {
+				} else if (!AL.IsNullOrEmpty(token) && (h.X() == FirstFlatMode || h.X() == SecondFlatMode)) {
 
 				} else {
 					if (!structure.E()) {
@@ -208,10 +208,10 @@ namespace ceo190K {
 						this.SendObjects();
 						// With no column-name path, or one equal to the object path, the column
 						// list is complete once the first object has been sent.
-						if (AL.fM(this.ama) || this.ama.Equals(this.alz))
+						if (AL.IsNullOrEmpty(this.ama) || this.ama.Equals(this.alz))
 							amj = true;
 					} else if (amf.N() && (amk && AL.Wm(amf.I(), path + "/" + VL.V) || amf.I().Equals(path))) {
-						if (AL.fM(this.amb) || !token.Equals("}")) {
+						if (AL.IsNullOrEmpty(this.amb) || !token.Equals("}")) {
 							amf.r();
 							b = -1;
 							if (aml && !amf.N() && amf.u() && !VL.E(this.h, depth)) {
@@ -235,7 +235,7 @@ namespace ceo190K {
 			} else {
 				// An empty token counts as a column slot in a row; it moves b forward even though
 				// no value is stored.
-				if (AL.fM(token)) {
+				if (AL.IsNullOrEmpty(token)) {
 					emptyText = true;
 					if (ame.N() && path.Equals(ame.I())) {
 						try {
@@ -247,7 +247,7 @@ namespace ceo190K {
 						}
 					} else if (amf.N())
 						b++;
-				} else if (amf.N() && (!AL.fM(amb))) {
+				} else if (amf.N() && (!AL.IsNullOrEmpty(amb))) {
 					if (amk && AL.Wm(amb, path))
 						b++;
 					else {
@@ -313,8 +313,8 @@ namespace ceo190K {
 					// A column name is renamed through amd when that applies; otherwise it gets
 					// the prefix, e.g. "id" becomes "p:id".
 					if (amh && amd.ContainsKey(name))
-						name = (string) this.amd.p(name);
-					else if (!AL.fM(columnPrefix))
+						name = (string) this.amd.Get(name);
+					else if (!AL.IsNullOrEmpty(columnPrefix))
 						name = columnPrefix + ":" + name;
 					aly.Add(name);
 					ame.G(path, this.columnTag, name);
@@ -324,7 +324,7 @@ namespace ceo190K {
 				return true;
 			}
 			if (I && amc.ContainsKey(path)) {
-				amf.G(path, (string) amc.p(path), value);
+				amf.G(path, (string) amc.Get(path), value);
 				return true;
 			}
 			if (amf.N() && (structure.j() || structure.E())) {
@@ -335,7 +335,7 @@ namespace ceo190K {
 					// rejected.
 					if (b < 0 || (b >= aly.V()))
 						throw new OperationException("JsonStreamRow", "Invalid column index (" + b + ") for the identified columns (size = " + aly.V() + ").");
-					if (amk && !AL.fM(amb))
+					if (amk && !AL.IsNullOrEmpty(amb))
 						amf.G(amb + "[" + b + "]", aly.H(b), value);
 					else amf.G(path + "[" + b + "]", aly.H(b), value);
 				}
@@ -346,14 +346,14 @@ namespace ceo190K {
 
 		protected internal void Q(string name) {
 			this.stackTop++;
-			lengthStack[this.stackTop] = U.T();
-			U.lq(name);
+			lengthStack[this.stackTop] = U.Length();
+			U.Append(name);
 		}
 
 		protected internal void T() {
 			// Truncates the path builder back to its length before the last Q, so Q and T calls
 			// must always pair.
-			U.E(lengthStack[this.stackTop]);
+			U.SetLength(lengthStack[this.stackTop]);
 			this.stackTop--;
 		}
 
@@ -379,15 +379,15 @@ namespace ceo190K {
 					if (columnMapping == VO.P) {
 						OrderedNameMap ordinals = new OrderedNameMap();
 						for (int i = 0; i < aly.V(); i++) {
-							ordinals.j(aly.H(i), i); // All values will be mapped by ordinal
+							ordinals.Put(aly.H(i), i); // All values will be mapped by ordinal
 						}
 						if (I && amf.o().o() > aly.V()) {
-							KeyCursor keys = amc.N();
-							while (keys.nM()) {
-								string key = (string) keys.nd();
-								string column = (B) ? ((string)amc.p(key)).ToLower() : ((string)amc.p(key));
+							KeyCursor keys = amc.GetKeyCursor();
+							while (keys.MoveNext()) {
+								string key = (string) keys.Key();
+								string column = (B) ? ((string)amc.Get(key)).ToLower() : ((string)amc.Get(key));
 								if (amf.o().ContainsKey(column))
-									ordinals.j(column, (int)amf.o().p(column));
+									ordinals.Put(column, (int)amf.o().p(column));
 							}
 						}
 						row.nk(ordinals);
@@ -411,12 +411,12 @@ namespace ceo190K {
 		private string FindRowPath(string path) {
 			string rowPath;
 			if (L.ContainsKey(path))
-				rowPath = (string) L.p(path);
+				rowPath = (string) L.Get(path);
 			else {
 				if (AL.Wm(v, path)) {
 					// Cached in L so each path is matched to the row path only once.
 					if (v.EndsWith(VL.V) && !L(path, v)) {
-						L.j(path, v);
+						L.Put(path, v);
 						return v;
 					}
 				}

@@ -89,7 +89,7 @@ namespace ceo190K {
 			/// </summary>
 			public bool NameEquals(ExtraColumn other)
 			{
-				bool equal = AL.tS(Name, other.Name);
+				bool equal = AL.EqualsIgnoreCase(Name, other.Name);
 				if (equal)
 				{
 					return true;
@@ -140,77 +140,77 @@ namespace ceo190K {
 		{
 			TableColumns metadata;
 
-			bool condition = AL.tS("sys_catalogs", table);
+			bool condition = AL.EqualsIgnoreCase("sys_catalogs", table);
 			if (condition)
 			{
 				metadata = this.GetCatalogsMetadata();
 			}
 			else
 			{
-				condition = AL.tS("sys_schemas", table);
+				condition = AL.EqualsIgnoreCase("sys_schemas", table);
 				if (condition)
 				{
 					metadata = this.GetSchemasMetadata();
 				}
 				else
 				{
-					condition = AL.tS("sys_tables", table);
+					condition = AL.EqualsIgnoreCase("sys_tables", table);
 					if (condition)
 					{
 						metadata = this.GetTablesMetadata();
 					}
 					else
 					{
-						condition = AL.tS("sys_views", table);
+						condition = AL.EqualsIgnoreCase("sys_views", table);
 						if (condition)
 						{
 							metadata = this.GetViewsMetadata();
 						}
 						else
 						{
-							condition = AL.tS("sys_tablesviews", table);
+							condition = AL.EqualsIgnoreCase("sys_tablesviews", table);
 							if (condition)
 							{
 								metadata = this.GetTablesViewsMetadata();
 							}
 							else
 							{
-								condition = AL.tS("sys_tablecolumns", table);
+								condition = AL.EqualsIgnoreCase("sys_tablecolumns", table);
 								if (condition)
 								{
 									metadata = this.GetTableColumnsMetadata();
 								}
 								else
 								{
-									condition = AL.tS("sys_viewcolumns", table);
+									condition = AL.EqualsIgnoreCase("sys_viewcolumns", table);
 									if (condition)
 									{
 										metadata = this.GetViewColumnsMetadata();
 									}
 									else
 									{
-										condition = AL.tS("sys_procedures", table);
+										condition = AL.EqualsIgnoreCase("sys_procedures", table);
 										if (condition)
 										{
 											metadata = this.GetProceduresMetadata();
 										}
 										else
 										{
-											condition = AL.tS("sys_procedureparameters", table);
+											condition = AL.EqualsIgnoreCase("sys_procedureparameters", table);
 											if (condition)
 											{
 												metadata = this.GetProcedureParametersMetadata();
 											}
 											else
 											{
-												condition = AL.tS("sys_keycolumns", table);
+												condition = AL.EqualsIgnoreCase("sys_keycolumns", table);
 												if (condition)
 												{
 													metadata = this.GetKeyColumnsMetadata();
 												}
 												else
 												{
-													condition = AL.tS("sys_foreignkeys", table);
+													condition = AL.EqualsIgnoreCase("sys_foreignkeys", table);
 													if (condition)
 													{
 														metadata = this.GetForeignKeysMetadata();
@@ -219,56 +219,56 @@ namespace ceo190K {
 													{
 														// Both table names are accepted and share the same
 														// column layout.
-														condition = AL.tS("sys_connection_props", table) || AL.tS("sys_connection_properties", table);
+														condition = AL.EqualsIgnoreCase("sys_connection_props", table) || AL.EqualsIgnoreCase("sys_connection_properties", table);
 														if (condition)
 														{
 															metadata = this.GetConnectionPropsMetadata();
 														}
 														else
 														{
-															condition = AL.tS("sys_sqlinfo", table);
+															condition = AL.EqualsIgnoreCase("sys_sqlinfo", table);
 															if (condition)
 															{
 																metadata = this.GetSqlInfoMetadata();
 															}
 															else
 															{
-																condition = AL.tS("sys_querystats", table);
+																condition = AL.EqualsIgnoreCase("sys_querystats", table);
 																if (condition)
 																{
 																	metadata = this.GetQueryStatsMetadata();
 																}
 																else
 																{
-																	condition = AL.tS("sys_syncstatus", table);
+																	condition = AL.EqualsIgnoreCase("sys_syncstatus", table);
 																	if (condition)
 																	{
 																		metadata = this.GetSyncStatusMetadata();
 																	}
 																	else
 																	{
-																		condition = AL.tS("sys_identity", table);
+																		condition = AL.EqualsIgnoreCase("sys_identity", table);
 																		if (condition)
 																		{
 																			metadata = this.GetIdentityMetadata();
 																		}
 																		else
 																		{
-																			condition = AL.tS("sys_indexes", table);
+																			condition = AL.EqualsIgnoreCase("sys_indexes", table);
 																			if (condition)
 																			{
 																				metadata = this.GetIndexesMetadata();
 																			}
 																			else
 																			{
-																				condition = AL.tS("sys_options", table);
+																				condition = AL.EqualsIgnoreCase("sys_options", table);
 																				if (condition)
 																				{
 																					metadata = this.GetOptionsMetadata();
 																				}
 																				else
 																				{
-																					condition = AL.tS("sys_information", table);
+																					condition = AL.EqualsIgnoreCase("sys_information", table);
 																					if (condition)
 																					{
 																						metadata = this.GetInformationMetadata();
@@ -313,15 +313,15 @@ namespace ceo190K {
 			EvdeFen.Sql.SqlQueryStatement select = parser.GetSelect();
 			EvdeFen.Sql.SqlTable table = select.GetTable();
 			TypedHashtable<string, TableColumns> tableMetadata = new TypedHashtable<string, TableColumns>();
-			condition = table != null && !AL.fM(table.GetName());
+			condition = table != null && !AL.IsNullOrEmpty(table.GetName());
 			if (condition)
 			{
 				EvdeFen.Sql.ColumnInfo[] columns = this.GetColumns(table.GetCatalog(), table.GetSchema(), table.GetName());
-				condition = !AL.fM(select.GetTableName());
+				condition = !AL.IsNullOrEmpty(select.GetTableName());
 				if (condition)
 				{
 					// The metadata is keyed by the lower-cased table name as written in the query.
-					tableMetadata.tk(select.GetTableName().ToLower(), new TableColumns(columns));
+					tableMetadata.Put(select.GetTableName().ToLower(), new TableColumns(columns));
 				}
 				ColumnResolver resolver = new ColumnResolver(this.dataConnection);
 				resolver.m(parser, tableMetadata);
@@ -339,7 +339,7 @@ namespace ceo190K {
 			string tableName = null;
 			string schemaName = null;
 			bool includePseudoColumns = false;
-			includePseudoColumns = AL.tH(this.GetCriteriaValue(select, "IsPseudoColumn", parameters), false);
+			includePseudoColumns = AL.ParseBool(this.GetCriteriaValue(select, "IsPseudoColumn", parameters), false);
 			string catalogName = this.GetCriteriaValue(select, "CatalogName", parameters);
 			// Patterns are read with pattern matching on. When no pattern is found, the plain
 			// criteria value for the same column is used below instead.
@@ -357,7 +357,7 @@ namespace ceo190K {
 				// When the check on the pattern holds, null is passed down so the connection
 				// returns everything. The row methods then narrow the result by the pattern
 				// themselves. Otherwise the text gathered in buffer is used as an exact name.
-				schemaName = AL.WW(this.schemaPattern, buffer) ? null : buffer.ToString();
+				schemaName = AL.HasWildcard(this.schemaPattern, buffer) ? null : buffer.ToString();
 			}
 
 			condition = this.tablePattern == null;
@@ -367,7 +367,7 @@ namespace ceo190K {
 			}
 			else
 			{
-				tableName = AL.WW(this.tablePattern, buffer) ? null : buffer.ToString();
+				tableName = AL.HasWildcard(this.tablePattern, buffer) ? null : buffer.ToString();
 			}
 
 			condition = this.columnPattern == null;
@@ -377,7 +377,7 @@ namespace ceo190K {
 			}
 			else
 			{
-				columnName = AL.WW(this.columnPattern, buffer) ? null : buffer.ToString();
+				columnName = AL.HasWildcard(this.columnPattern, buffer) ? null : buffer.ToString();
 			}
 
 			object criteriaValue = select.GetCriteria() == null ? null : select.GetCriteria().Evaluate();
@@ -388,21 +388,21 @@ namespace ceo190K {
 			condition = select.GetCriteria() != null && (criteriaValue == null || criteriaValue.Equals(false));
 			if (!condition)
 			{
-				condition = AL.tS("sys_catalogs", select.GetTableName());
+				condition = AL.EqualsIgnoreCase("sys_catalogs", select.GetTableName());
 				if (condition)
 				{
 					rows = this.GetCatalogRows(customCatalogs);
 				}
 				else
 				{
-					condition = AL.tS("sys_schemas", select.GetTableName());
+					condition = AL.EqualsIgnoreCase("sys_schemas", select.GetTableName());
 					if (condition)
 					{
 						rows = this.GetSchemaRows(catalogName);
 					}
 					else
 					{
-						condition = AL.tS("sys_tables", select.GetTableName());
+						condition = AL.EqualsIgnoreCase("sys_tables", select.GetTableName());
 						if (condition)
 						{
 							string[] tableTypes = this.GetCriteriaValues(select, "TableType", parameters);
@@ -410,25 +410,25 @@ namespace ceo190K {
 						}
 						else
 						{
-							condition = AL.tS("sys_views", select.GetTableName());
+							condition = AL.EqualsIgnoreCase("sys_views", select.GetTableName());
 							if (condition)
 							{
 								rows = this.GetViewRows(catalogName, schemaName, tableName, customViews);
 							}
 							else
 							{
-								condition = AL.tS("sys_tablesviews", select.GetTableName());
+								condition = AL.EqualsIgnoreCase("sys_tablesviews", select.GetTableName());
 								if (condition)
 								{
 									rows = this.GetTablesViewsRows(catalogName, schemaName, tableName);
 								}
 								else
 								{
-									condition = AL.tS("sys_tablecolumns", select.GetTableName());
+									condition = AL.EqualsIgnoreCase("sys_tablecolumns", select.GetTableName());
 									if (condition)
 									{
 										string isKeyValue = this.GetCriteriaValue(select, "IsKey", parameters);
-										bool isKey = AL.tH(isKeyValue, false);
+										bool isKey = AL.ParseBool(isKeyValue, false);
 										// Mode 3 keeps only key columns and loads them through the
 										// key path. Mode 1 loads through the general path with the
 										// options set in GetColumnRows.
@@ -436,23 +436,23 @@ namespace ceo190K {
 									}
 									else
 									{
-										condition = AL.tS("sys_viewcolumns", select.GetTableName());
+										condition = AL.EqualsIgnoreCase("sys_viewcolumns", select.GetTableName());
 										if (condition)
 										{
 											string isKeyValue = this.GetCriteriaValue(select, "IsKey", parameters);
-											bool isKey = AL.tH(isKeyValue, false);
+											bool isKey = AL.ParseBool(isKeyValue, false);
 											rows = this.GetColumnRows(catalogName, schemaName, tableName, columnName, isKey ? 3 : 1, includePseudoColumns, customViewColumns);
 										}
 										else
 										{
-											condition = AL.tS("sys_indexes", select.GetTableName());
+											condition = AL.EqualsIgnoreCase("sys_indexes", select.GetTableName());
 											if (condition)
 											{
 												rows = this.GetIndexRows(catalogName, schemaName, tableName);
 											}
 											else
 											{
-												condition = AL.tS("sys_procedures", select.GetTableName());
+												condition = AL.EqualsIgnoreCase("sys_procedures", select.GetTableName());
 												if (condition)
 												{
 													catalogName = this.GetCriteriaValue(select, "CatalogName", parameters);
@@ -460,12 +460,12 @@ namespace ceo190K {
 													string procedureName = this.GetCriteriaValue(select, "ProcedureName", parameters);
 													string procedureType = this.GetCriteriaValue(select, "ProcedureType", parameters);
 													this.procedurePattern = procedureName;
-													procedureName = AL.WW(this.procedurePattern, buffer) ? null : buffer.ToString();
+													procedureName = AL.HasWildcard(this.procedurePattern, buffer) ? null : buffer.ToString();
 													rows = this.GetProcedureRows(catalogName, schemaName, procedureName, procedureType);
 												}
 												else
 												{
-													condition = AL.tS("sys_procedureparameters", select.GetTableName());
+													condition = AL.EqualsIgnoreCase("sys_procedureparameters", select.GetTableName());
 													if (condition)
 													{
 														catalogName = this.GetCriteriaValue(select, "CatalogName", parameters);
@@ -473,16 +473,16 @@ namespace ceo190K {
 														string procedureName = this.GetCriteriaValue(select, "ProcedureName", parameters);
 														string parameterName = this.GetCriteriaValue(select, "ColumnName", parameters);
 														this.procedurePattern = procedureName;
-														procedureName = AL.WW(this.procedurePattern, buffer) ? null : buffer.ToString();
+														procedureName = AL.HasWildcard(this.procedurePattern, buffer) ? null : buffer.ToString();
 														rows = this.GetProcedureParameterRows(catalogName, schemaName, procedureName, parameterName);
 													}
 													else
 													{
-														condition = AL.tS("sys_keycolumns", select.GetTableName());
+														condition = AL.EqualsIgnoreCase("sys_keycolumns", select.GetTableName());
 														if (condition)
 														{
 															string isForeignKeyValue = this.GetCriteriaValue(select, "IsForeignKey", parameters);
-															bool isForeignKey = AL.tH(isForeignKeyValue, false);
+															bool isForeignKey = AL.ParseBool(isForeignKeyValue, false);
 															// 2 returns primary-key rows followed by imported
 															// foreign keys, 3 returns primary keys only and 4
 															// returns foreign keys only. IsForeignKey is checked
@@ -492,7 +492,7 @@ namespace ceo190K {
 															if (condition)
 															{
 																string isKeyValue = this.GetCriteriaValue(select, "IsKey", parameters);
-																bool isKey = AL.tH(isKeyValue, false);
+																bool isKey = AL.ParseBool(isKeyValue, false);
 																condition = isKey;
 																if (condition)
 																{
@@ -507,7 +507,7 @@ namespace ceo190K {
 														}
 														else
 														{
-															condition = AL.tS("sys_foreignkeys", select.GetTableName());
+															condition = AL.EqualsIgnoreCase("sys_foreignkeys", select.GetTableName());
 															if (condition)
 															{
 																// 5 lists imported foreign keys. Only the exact
@@ -515,7 +515,7 @@ namespace ceo190K {
 																// switches to 6, which lists exported ones.
 																int keyType = 5;
 																string foreignKeyType = this.GetCriteriaValue(select, "ForeignKeyType", parameters);
-																condition = AL.tS("FOREIGNKEY_TYPE_EXPORT", foreignKeyType);
+																condition = AL.EqualsIgnoreCase("FOREIGNKEY_TYPE_EXPORT", foreignKeyType);
 																if (condition)
 																{
 																	keyType = 6;
@@ -524,7 +524,7 @@ namespace ceo190K {
 															}
 															else
 															{
-																condition = AL.tS("sys_connection_props", select.GetTableName()) || AL.tS("sys_connection_properties", select.GetTableName());
+																condition = AL.EqualsIgnoreCase("sys_connection_props", select.GetTableName()) || AL.EqualsIgnoreCase("sys_connection_properties", select.GetTableName());
 																if (condition)
 																{
 																	ConnectionPropertyRows properties = ProviderInfo.f();
@@ -532,10 +532,10 @@ namespace ceo190K {
 																	for (int index = 0; index < properties.B(); index++)
 																	{
 																		OperationItem property = properties.Y(index);
-																		string name = AL.Md(property.nX("PropertyName"));
+																		string name = AL.PropertyKey(property.nX("PropertyName"));
 																		// These three properties are skipped, so their Value
 																		// column is never filled from the live connection.
-																		condition = StringHelpers.I(name, "RTK") || StringHelpers.I(name, "OAuthClientId") || StringHelpers.I(name, "OAuthClientSecret");
+																		condition = StringHelpers.EqualsIgnoreCase(name, "RTK") || StringHelpers.EqualsIgnoreCase(name, "OAuthClientId") || StringHelpers.EqualsIgnoreCase(name, "OAuthClientSecret");
 																		if (condition)
 																		{
 																			continue;
@@ -546,12 +546,12 @@ namespace ceo190K {
 																			properties.Y(index).yh("Value", this.dataConnection.GetConnectionProperty(name));
 																		}
 																	}
-																	for (int index = 0; index < propertyNames.f(); index++)
+																	for (int index = 0; index < propertyNames.Size(); index++)
 																	{
 																		// Names are lower-cased before the prefix test. A
 																		// property named _PERSIST_Token therefore matches
 																		// and is listed as _persist_token.
-																		string name = propertyNames.FP(index).ToLower();
+																		string name = propertyNames.Get(index).ToLower();
 																		condition = name.StartsWith("_persist_");
 																		if (condition)
 																		{
@@ -580,7 +580,7 @@ namespace ceo190K {
 																			sessionProperty.Add("True");
 																			sessionProperty.Add("True");
 																			sessionProperty.Add(name);
-																			properties.B(sessionProperty.Q(), ConnectionPropertyRows.U);
+																			properties.B(sessionProperty.ToArray(), ConnectionPropertyRows.U);
 																		}
 																	}
 																	properties.G();
@@ -588,14 +588,14 @@ namespace ceo190K {
 																}
 																else
 																{
-																	condition = AL.tS("sys_sqlinfo", select.GetTableName());
+																	condition = AL.EqualsIgnoreCase("sys_sqlinfo", select.GetTableName());
 																	if (condition)
 																	{
 																		rows = this.GetSqlInfoRows(select.GetCriteria(), this.dataConnection);
 																	}
 																	else
 																	{
-																		condition = AL.tS("sys_querystats", select.GetTableName());
+																		condition = AL.EqualsIgnoreCase("sys_querystats", select.GetTableName());
 																		if (condition)
 																		{
 																			string id = this.GetCriteriaValue(select, "Id", parameters);
@@ -604,7 +604,7 @@ namespace ceo190K {
 																		}
 																		else
 																		{
-																			condition = AL.tS("sys_syncstatus", select.GetTableName());
+																			condition = AL.EqualsIgnoreCase("sys_syncstatus", select.GetTableName());
 																			if (condition)
 																			{
 																				string syncQuery = this.GetCriteriaValue(select, "Query", parameters);
@@ -612,21 +612,21 @@ namespace ceo190K {
 																			}
 																			else
 																			{
-																				condition = AL.tS("sys_identity", select.GetTableName());
+																				condition = AL.EqualsIgnoreCase("sys_identity", select.GetTableName());
 																				if (condition)
 																				{
 																					rows = this.GetIdentityRows();
 																				}
 																				else
 																				{
-																					condition = AL.tS("sys_options", select.GetTableName());
+																					condition = AL.EqualsIgnoreCase("sys_options", select.GetTableName());
 																					if (condition)
 																					{
 																						rows = GetOptionRows(select.GetCriteria());
 																					}
 																					else
 																					{
-																						condition = AL.tS("sys_information", select.GetTableName());
+																						condition = AL.EqualsIgnoreCase("sys_information", select.GetTableName());
 																						if (condition)
 																						{
 																							rows = this.GetInformationRows();
@@ -665,7 +665,7 @@ namespace ceo190K {
 			}
 			catch (System.Exception ex)
 			{
-				throw new OperationException("GetSchemas", AL.QK(ex), ex);
+				throw new OperationException("GetSchemas", AL.ErrorMessage(ex), ex);
 			}
 
 			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
@@ -699,7 +699,7 @@ namespace ceo190K {
 			}
 			catch (System.Exception ex)
 			{
-				throw new OperationException("GetCatalogs", AL.QK(ex), ex);
+				throw new OperationException("GetCatalogs", AL.ErrorMessage(ex), ex);
 			}
 
 			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
@@ -739,18 +739,18 @@ namespace ceo190K {
 			}
 			catch (System.Exception ex)
 			{
-				throw new OperationException("", AL.QK(ex), ex);
+				throw new OperationException("", AL.ErrorMessage(ex), ex);
 			}
 
 			// The pattern filter runs only when a pattern was given and the same check holds that
 			// made ExecuteQuery pass a null name. That way, an unfiltered fetch is always narrowed
 			// here.
-			condition = !AL.WW(this.schemaPattern, null) || this.schemaPattern == null;
+			condition = !AL.HasWildcard(this.schemaPattern, null) || this.schemaPattern == null;
 			if (!condition)
 			{
 				tables.j(5, this.schemaPattern, "SchemaName");
 			}
-			condition = !AL.WW(this.tablePattern, null) || this.tablePattern == null;
+			condition = !AL.HasWildcard(this.tablePattern, null) || this.tablePattern == null;
 			if (!condition)
 			{
 				tables.j(5, this.tablePattern, "TableName");
@@ -835,21 +835,21 @@ namespace ceo190K {
 					{
 						OperationItem row = MetadataRows.G();
 						// Without a key column, the entry's own Id field is read.
-						row.yh("Id", entry.nX(AL.fM(keyColumn) ? "Id" : keyColumn));
+						row.yh("Id", entry.nX(AL.IsNullOrEmpty(keyColumn) ? "Id" : keyColumn));
 						row.yh("Batch", batch);
 						row.yh("Operation", operation);
 						// A Message is only set for a failed entry with a non-empty error message.
 						// It is FAILED when there is no status code, and otherwise code:message,
 						// for example 404:Not found.
-						condition = !AL.tH(entry.nX("Success"), false);
+						condition = !AL.ParseBool(entry.nX("Success"), false);
 						if (condition)
 						{
 							string errorMessage = entry.nX("ErrorMessage");
 							string errorStatusCode = entry.nX("ErrorStatusCode");
-							condition = !AL.fM(errorMessage);
+							condition = !AL.IsNullOrEmpty(errorMessage);
 							if (condition)
 							{
-								string message = AL.fM(errorStatusCode) ? "FAILED" : $"{errorStatusCode}:{errorMessage}";
+								string message = AL.IsNullOrEmpty(errorStatusCode) ? "FAILED" : $"{errorStatusCode}:{errorMessage}";
 								row.yh("Message", message);
 							}
 						}
@@ -878,7 +878,7 @@ namespace ceo190K {
 						int statusCodeIndex = metadata.u("ErrorStatusCode", null);
 						int messageIndex = metadata.u("ErrorMessage", null);
 						// -1 means no key column, and then the Id cell is left unset.
-						int keyIndex = AL.fM(keyColumn) ? -1 : metadata.u(keyColumn, null);
+						int keyIndex = AL.IsNullOrEmpty(keyColumn) ? -1 : metadata.u(keyColumn, null);
 						while (resultSet.Next())
 						{
 							OperationItem row = MetadataRows.G();
@@ -894,10 +894,10 @@ namespace ceo190K {
 							{
 								string errorMessage = (string)resultSet.GetValue(messageIndex, 16);
 								string errorStatusCode = (string)resultSet.GetValue(statusCodeIndex, 16);
-								condition = !AL.fM(errorMessage);
+								condition = !AL.IsNullOrEmpty(errorMessage);
 								if (condition)
 								{
-									string message = AL.fM(errorStatusCode) ? "FAILED" : $"{errorStatusCode}:{errorMessage}";
+									string message = AL.IsNullOrEmpty(errorStatusCode) ? "FAILED" : $"{errorStatusCode}:{errorMessage}";
 									row.yh("Message", message);
 								}
 							}
@@ -926,12 +926,12 @@ namespace ceo190K {
 			IndexListing indexes = null;
 			indexes = this.dataConnection.mg(catalog, schema, table);
 			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
-			bool condition = !AL.WW(this.schemaPattern, null) || this.schemaPattern == null;
+			bool condition = !AL.HasWildcard(this.schemaPattern, null) || this.schemaPattern == null;
 			if (!condition)
 			{
 				indexes.j(5, this.schemaPattern, "SchemaName");
 			}
-			condition = !AL.WW(this.tablePattern, null) || this.tablePattern == null;
+			condition = !AL.HasWildcard(this.tablePattern, null) || this.tablePattern == null;
 			if (!condition)
 			{
 				indexes.j(5, this.tablePattern, "TableName");
@@ -959,12 +959,12 @@ namespace ceo190K {
 		{
 			TableListing views = this.dataConnection.r(catalog, schema, table);
 			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
-			bool condition = !AL.WW(this.schemaPattern, null) || this.schemaPattern == null;
+			bool condition = !AL.HasWildcard(this.schemaPattern, null) || this.schemaPattern == null;
 			if (!condition)
 			{
 				views.j(5, this.schemaPattern, "SchemaName");
 			}
-			condition = !AL.WW(this.tablePattern, null) || this.tablePattern == null;
+			condition = !AL.HasWildcard(this.tablePattern, null) || this.tablePattern == null;
 			if (!condition)
 			{
 				views.j(5, this.tablePattern, "TableName");
@@ -995,12 +995,12 @@ namespace ceo190K {
 		private SimpleList<OperationItem> GetTablesViewsRows(string catalog, string schema, string table)
 		{
 			TableListing tables = this.dataConnection.g(catalog, schema, table, false);
-			bool condition = !AL.WW(this.schemaPattern, null) || this.schemaPattern == null;
+			bool condition = !AL.HasWildcard(this.schemaPattern, null) || this.schemaPattern == null;
 			if (!condition)
 			{
 				tables.j(5, this.schemaPattern, "SchemaName");
 			}
-			condition = !AL.WW(this.tablePattern, null) || this.tablePattern == null;
+			condition = !AL.HasWildcard(this.tablePattern, null) || this.tablePattern == null;
 			if (!condition)
 			{
 				tables.j(5, this.tablePattern, "TableName");
@@ -1016,7 +1016,7 @@ namespace ceo190K {
 				// tablesViewsColumnIndex is only set inside GetTablesViewsMetadata. ExecuteQuery
 				// reaches this through GetColumns for a named table, which builds the index before
 				// any row is made.
-				ObjectList values = new ObjectList(tablesViewsColumnIndex.o());
+				ObjectList values = new ObjectList(tablesViewsColumnIndex.Size());
 				EvdeFen.Sql.TableInfo info = tables.j(i);
 				values.Add(info.GetCatalogName());
 				values.Add(info.GetSchemaName());
@@ -1026,7 +1026,7 @@ namespace ceo190K {
 				// A TABLE row fills the customTables extras and leaves the customViews extras
 				// null. Any other type does the reverse, so every row keeps the same width.
 				values.Add(IsUpdateable(info, null));
-				bool isTable = AL.tS("TABLE", info.GetTableType());
+				bool isTable = AL.EqualsIgnoreCase("TABLE", info.GetTableType());
 				condition = customTables != null;
 				if (condition)
 				{
@@ -1084,7 +1084,7 @@ namespace ceo190K {
 				{
 					// Load failures are reported to the connection and not thrown, so the query
 					// returns no rows instead of failing.
-					this.dataConnection.ek(ErrorMessages.Y(ex), 1);
+					this.dataConnection.ek(ErrorMessages.FullMessage(ex), 1);
 				}
 			}
 			else
@@ -1105,20 +1105,20 @@ namespace ceo190K {
 				}
 				catch (System.Exception ex)
 				{
-					this.dataConnection.ek(ErrorMessages.Y(ex), 1);
+					this.dataConnection.ek(ErrorMessages.FullMessage(ex), 1);
 				}
 			}
-			condition = !AL.WW(this.schemaPattern, null) || this.schemaPattern == null;
+			condition = !AL.HasWildcard(this.schemaPattern, null) || this.schemaPattern == null;
 			if (!condition)
 			{
 				columns.j(5, this.schemaPattern, "SchemaName");
 			}
-			condition = !AL.WW(this.tablePattern, null) || this.tablePattern == null;
+			condition = !AL.HasWildcard(this.tablePattern, null) || this.tablePattern == null;
 			if (!condition)
 			{
 				columns.j(5, this.tablePattern, "TableName");
 			}
-			condition = !AL.WW(this.columnPattern, null) || this.columnPattern == null;
+			condition = !AL.HasWildcard(this.columnPattern, null) || this.columnPattern == null;
 			if (!condition)
 			{
 				columns.j(5, this.columnPattern, "ColumnName");
@@ -1130,7 +1130,7 @@ namespace ceo190K {
 			{
 				OperationItem row = MetadataRows.G();
 				EvdeFen.Sql.ColumnInfo info = columns.N(i);
-				bool isPseudoColumn = AL.tH(info.GetExtraInfo("IsPseudoColumn"), false);
+				bool isPseudoColumn = AL.ParseBool(info.GetExtraInfo("IsPseudoColumn"), false);
 				// When pseudo columns are requested, only pseudo columns are returned. Otherwise
 				// pseudo columns are dropped unless the PseudoColumns connection property lists
 				// them for this table.
@@ -1167,7 +1167,7 @@ namespace ceo190K {
 				condition = column != null;
 				if (condition)
 				{
-					condition = !AL.tS(column, columns.f(i));
+					condition = !AL.EqualsIgnoreCase(column, columns.f(i));
 					if (condition)
 					{
 						continue;
@@ -1187,10 +1187,10 @@ namespace ceo190K {
 				}
 				// The extension name is preferred. The type-code mapping is used when there is no
 				// extension or it returns an empty name.
-				condition = AL.fM(dataTypeName);
+				condition = AL.IsNullOrEmpty(dataTypeName);
 				if (condition)
 				{
-					dataTypeName = DataTypeNames.tz(dataType);
+					dataTypeName = DataTypeNames.TypeName(dataType);
 				}
 				row.yh("DataTypeName", dataTypeName);
 				// A size, scale or precision of -1 means unknown, and the cell is left unset
@@ -1218,7 +1218,7 @@ namespace ceo190K {
 				{
 					row.yh("PrimaryKeyName", info.GetExtraInfo("PrimaryKeyName"));
 				}
-				bool isArray = AL.tH(info.GetExtraInfo("IsArray"), false);
+				bool isArray = AL.ParseBool(info.GetExtraInfo("IsArray"), false);
 				row.yh("IsArray", isArray ? "true" : "false");
 				row.yh("IsPseudoColumn", isPseudoColumn ? "true" : "false");
 				condition = info.GetPrecision() > -1;
@@ -1265,7 +1265,7 @@ namespace ceo190K {
 				{
 					// Primary-key rows come first and foreign-key rows are appended after them.
 					SimpleList<OperationItem> rows = this.GetPrimaryKeyRows(catalog, schema, table);
-					rows.N(this.GetForeignKeyRows(catalog, schema, table, column, 5, includePseudoColumns, extraColumns));
+					rows.AddRange(this.GetForeignKeyRows(catalog, schema, table, column, 5, includePseudoColumns, extraColumns));
 					return rows;
 				}
 			}
@@ -1300,7 +1300,7 @@ namespace ceo190K {
 				}
 				catch (System.Exception ex)
 				{
-					this.dataConnection.ek(ErrorMessages.Y(ex), 1);
+					this.dataConnection.ek(ErrorMessages.FullMessage(ex), 1);
 				}
 				// Failures are reported and not thrown, so an empty array still produces a valid,
 				// empty result.
@@ -1314,7 +1314,7 @@ namespace ceo190K {
 				}
 				catch (System.Exception ex)
 				{
-					this.dataConnection.ek(ErrorMessages.Y(ex), 1);
+					this.dataConnection.ek(ErrorMessages.FullMessage(ex), 1);
 				}
 				return ToForeignKeyRows(foreignKeys, "FOREIGNKEY_TYPE_IMPORT");
 			}
@@ -1325,17 +1325,17 @@ namespace ceo190K {
 			ProcedureListing procedures = this.dataConnection.a(catalog, schema, procedure, false);
 			// The schema pattern read at the start of ExecuteQuery still applies here.
 			// ProcedureName is read without pattern matching and then treated as the pattern.
-			bool condition = !AL.WW(this.schemaPattern, null) || this.schemaPattern == null;
+			bool condition = !AL.HasWildcard(this.schemaPattern, null) || this.schemaPattern == null;
 			if (!condition)
 			{
 				procedures.j(5, this.schemaPattern, "SchemaName");
 			}
-			condition = !AL.WW(this.procedurePattern, null) || this.procedurePattern == null;
+			condition = !AL.HasWildcard(this.procedurePattern, null) || this.procedurePattern == null;
 			if (!condition)
 			{
 				procedures.j(5, this.procedurePattern, "ProcedureName");
 			}
-			condition = !AL.fM(procedureType);
+			condition = !AL.IsNullOrEmpty(procedureType);
 			if (condition)
 			{
 				procedures.j(5, procedureType, "ProcedureType");
@@ -1357,25 +1357,25 @@ namespace ceo190K {
 
 		private SimpleList<OperationItem> GetProcedureParameterRows(string catalog, string schema, string procedure, string parameterName)
 		{
-			Oq procedureParameters = this.dataConnection.ml(catalog, schema, procedure);
-			bool condition = !AL.WW(this.schemaPattern, null) || this.schemaPattern == null;
+			ProcedureParameterListing procedureParameters = this.dataConnection.ml(catalog, schema, procedure);
+			bool condition = !AL.HasWildcard(this.schemaPattern, null) || this.schemaPattern == null;
 			if (!condition)
 			{
 				procedureParameters.j(5, this.schemaPattern, "SchemaName");
 			}
-			condition = !AL.WW(this.procedurePattern, null) || this.procedurePattern == null;
+			condition = !AL.HasWildcard(this.procedurePattern, null) || this.procedurePattern == null;
 			if (!condition)
 			{
 				procedureParameters.j(5, this.procedurePattern, "ProcedureName");
 			}
-			condition = !AL.WW(this.columnPattern, null) || this.columnPattern == null;
+			condition = !AL.HasWildcard(this.columnPattern, null) || this.columnPattern == null;
 			if (!condition)
 			{
 				procedureParameters.j(5, this.columnPattern, "ColumnName");
 			}
 			// A plain parameter name criterion is applied after the column pattern, so both must
 			// match.
-			condition = !AL.fM(parameterName);
+			condition = !AL.IsNullOrEmpty(parameterName);
 			if (condition)
 			{
 				procedureParameters.j(5, parameterName, "ColumnName");
@@ -1397,7 +1397,7 @@ namespace ceo190K {
 				row.yh("NumbericScale", string.Concat(info.GetScale()));
 				row.yh("IsNullable", string.Concat(info.GetIsNullable()));
 				row.yh("IsRequired", string.Concat(info.GetIsRequired()));
-				bool isArray = AL.tH(info.GetExtraInfo("IsArray"), false);
+				bool isArray = AL.ParseBool(info.GetExtraInfo("IsArray"), false);
 				row.yh("IsArray", isArray ? "true" : "false");
 				row.yh("Description", info.GetDescription());
 				row.yh("Ordinal", string.Concat(info.GetOrdinal()));
@@ -1409,7 +1409,7 @@ namespace ceo190K {
 		private SimpleList<OperationItem> GetQueryStatsRows(string connectionId, string id)
 		{
 			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
-			QueryStat[] stats = OE.r(connectionId, id);
+			QueryStat[] stats = QueryStatLog.r(connectionId, id);
 			foreach (QueryStat entry in stats)
 			{
 				rows.Add(ToQueryStatsRow(entry));
@@ -1423,7 +1423,7 @@ namespace ceo190K {
 			EvdeFen.Sql.SqlReplicateStatement replicate = null;
 			// With no Query criterion, replicate stays null and the status for all replications is
 			// listed.
-			bool condition = !AL.fM(query);
+			bool condition = !AL.IsNullOrEmpty(query);
 			if (condition)
 			{
 				replicate = EvdeFen.Sql.SqlParser.Parse(query).GetReplicate();
@@ -1443,12 +1443,12 @@ namespace ceo190K {
 				{
 					// Unset times, info and status are left out of the row, not written as empty
 					// strings.
-					row.yh("LastModTime", status.B().yj("yyyy-MM-dd'T'HH:mm:ssZ"));
+					row.yh("LastModTime", status.B().Format("yyyy-MM-dd'T'HH:mm:ssZ"));
 				}
 				condition = status.H() != null;
 				if (condition)
 				{
-					row.yh("LastRunTime", status.H().yj("yyyy-MM-dd'T'HH:mm:ssZ"));
+					row.yh("LastRunTime", status.H().Format("yyyy-MM-dd'T'HH:mm:ssZ"));
 				}
 				row.yh("AffectedRows", string.Concat(status.T()));
 				condition = status.x() != null;
@@ -1474,7 +1474,7 @@ namespace ceo190K {
 			row.yh("Sql", stats.l);
 			row.yh("IsRunning", stats.F ? "true" : "false");
 			// A missing start time is written as null.
-			row.yh("StartTime", stats.A == null ? null : stats.A.yj("yyyy-MM-dd HH:mm:ss"));
+			row.yh("StartTime", stats.A == null ? null : stats.A.Format("yyyy-MM-dd HH:mm:ss"));
 			row.yh("AffectedRows", string.Concat(stats.bgj));
 			return row;
 		}
@@ -1500,7 +1500,7 @@ namespace ceo190K {
 					}
 				}
 			}
-			return new TableColumns(catalogsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(catalogsColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetSchemasMetadata()
@@ -1516,7 +1516,7 @@ namespace ceo190K {
 					schemasColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_schemas", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			return new TableColumns(schemasColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(schemasColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetTablesViewsMetadata()
@@ -1552,11 +1552,11 @@ namespace ceo190K {
 					tablesViewsColumnIndex = new OrderedNameMap();
 					for (int i = 0; i < ordinal; i++)
 					{
-						tablesViewsColumnIndex.j(tablesViewsColumns.FP(i).GetColumnName().ToLower(), i);
+						tablesViewsColumnIndex.Put(tablesViewsColumns.Get(i).GetColumnName().ToLower(), i);
 					}
 				}
 			}
-			return new TableColumns(tablesViewsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(tablesViewsColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetTablesMetadata()
@@ -1586,7 +1586,7 @@ namespace ceo190K {
 					}
 				}
 			}
-			return new TableColumns(tablesColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(tablesColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetViewsMetadata()
@@ -1615,7 +1615,7 @@ namespace ceo190K {
 					}
 				}
 			}
-			return new TableColumns(viewsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(viewsColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetInformationMetadata()
@@ -1639,7 +1639,7 @@ namespace ceo190K {
 					informationColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_information", "DataSyncCategory", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			return new TableColumns(informationColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(informationColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetTableColumnsMetadata()
@@ -1654,7 +1654,7 @@ namespace ceo190K {
 					AddColumnsMetadata(tableColumnsColumns, "EvdeFen", "Exchange", "sys_tablecolumns", customTableColumns);
 				}
 			}
-			return new TableColumns(tableColumnsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(tableColumnsColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetViewColumnsMetadata()
@@ -1669,7 +1669,7 @@ namespace ceo190K {
 					AddColumnsMetadata(viewColumnsColumns, "EvdeFen", "Exchange", "sys_viewcolumns", customViewColumns);
 				}
 			}
-			return new TableColumns(viewColumnsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(viewColumnsColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private static void AddColumnsMetadata(SimpleList<EvdeFen.Sql.ColumnInfo> list, string catalog, string schema, string table, SimpleList<ExtraColumn> extraColumns)
@@ -1694,7 +1694,7 @@ namespace ceo190K {
 			list.Add(MetadataColumns.w(catalog, schema, table, "IsHidden", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
 			list.Add(MetadataColumns.w(catalog, schema, table, "IsArray", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
 			OrderedNameMap extraInfo = new OrderedNameMap();
-			extraInfo.j("IsPseudoColumn", "true");
+			extraInfo.Put("IsPseudoColumn", "true");
 			// Only this column carries IsPseudoColumn extra info, so row filtering in
 			// GetColumnRows treats it as a pseudo column.
 			list.Add(MetadataColumns.U(catalog, schema, table, "IsPseudoColumn", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false, false, null, extraInfo));
@@ -1723,7 +1723,7 @@ namespace ceo190K {
 					identityColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_identity", "Message", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			return new TableColumns(identityColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(identityColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetIndexesMetadata()
@@ -1747,7 +1747,7 @@ namespace ceo190K {
 					indexesColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_indexes", "Ordinal_Position", "12", ordinal++, "short", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			return new TableColumns(indexesColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(indexesColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetProceduresMetadata()
@@ -1766,7 +1766,7 @@ namespace ceo190K {
 					proceduresColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_procedures", "ProcedureType", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			return new TableColumns(proceduresColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(proceduresColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetProcedureParametersMetadata()
@@ -1795,7 +1795,7 @@ namespace ceo190K {
 					procedureParametersColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_procedureparameters", "Ordinal", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			return new TableColumns(procedureParametersColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(procedureParametersColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetKeyColumnsMetadata()
@@ -1821,7 +1821,7 @@ namespace ceo190K {
 					keyColumnsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_keycolumns", "ReferencedColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			return new TableColumns(keyColumnsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(keyColumnsColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetForeignKeysMetadata()
@@ -1847,7 +1847,7 @@ namespace ceo190K {
 					foreignKeysColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_keycolumns", "ReferencedColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			return new TableColumns(foreignKeysColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(foreignKeysColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetConnectionPropsMetadata()
@@ -1871,7 +1871,7 @@ namespace ceo190K {
 					connectionPropsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_connection_props", "IsSensitive", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			return new TableColumns(connectionPropsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(connectionPropsColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetSqlInfoMetadata()
@@ -1887,7 +1887,7 @@ namespace ceo190K {
 					sqlInfoColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_sqlinfo", "VALUE", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			return new TableColumns(sqlInfoColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(sqlInfoColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetQueryStatsMetadata()
@@ -1907,7 +1907,7 @@ namespace ceo190K {
 					queryStatsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_querystats", "AffectedRows", "255", ordinal++, "long", false, false, null, "", "", "", false, null, false));
 				}
 			}
-			return new TableColumns(queryStatsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(queryStatsColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetSyncStatusMetadata()
@@ -1932,7 +1932,7 @@ namespace ceo190K {
 				}
 			}
 
-			return new TableColumns(syncStatusColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(syncStatusColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		private TableColumns GetOptionsMetadata()
@@ -1948,7 +1948,7 @@ namespace ceo190K {
 					optionsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_options", "Value", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
-			return new TableColumns(optionsColumns.m(typeof(EvdeFen.Sql.ColumnInfo)));
+			return new TableColumns(optionsColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
 		}
 
 		/// <summary>
@@ -2010,7 +2010,7 @@ namespace ceo190K {
 						{
 							throw new OperationException("ParseReference", XI.u("CustomizedSysTableOrViewColumns value is invalid."));
 						}
-						condition = AL.fM(name) || AL.fM(infoKey);
+						condition = AL.IsNullOrEmpty(name) || AL.IsNullOrEmpty(infoKey);
 						if (condition)
 						{
 							continue;
@@ -2019,7 +2019,7 @@ namespace ceo190K {
 					}
 					catch (System.Exception ex)
 					{
-						throw new OperationException("", AL.QK(ex), ex);
+						throw new OperationException("", AL.ErrorMessage(ex), ex);
 					}
 				}
 				return extraColumns;
@@ -2067,7 +2067,7 @@ namespace ceo190K {
 				row.yh("IsKey", "true");
 				row.yh("IsForeignKey", "false");
 				string primaryKeyName = column.GetExtraInfo("PrimaryKeyName");
-				bool condition = !AL.fM(primaryKeyName);
+				bool condition = !AL.IsNullOrEmpty(primaryKeyName);
 				if (condition)
 				{
 					row.yh("PrimaryKeyName", primaryKeyName);
@@ -2091,17 +2091,17 @@ namespace ceo190K {
 				if (condition)
 				{
 					bool matched = false;
-					condition = StringHelpers.I(op, "LIKE");
+					condition = StringHelpers.EqualsIgnoreCase(op, "LIKE");
 					if (condition)
 					{
-						matched = LikeMatcher.H(cell, AL.MJ(value));
+						matched = LikeMatcher.IsMatch(cell, AL.LikeToRegex(value));
 					}
 					else
 					{
 						condition = op.Equals("=");
 						if (condition)
 						{
-							matched = StringHelpers.I(cell, value);
+							matched = StringHelpers.EqualsIgnoreCase(cell, value);
 						}
 					}
 					condition = matched;
@@ -2132,7 +2132,7 @@ namespace ceo190K {
 					}
 					catch (System.Exception ex)
 					{
-						throw new OperationException("", ErrorMessages.Y(ex), ex);
+						throw new OperationException("", ErrorMessages.FullMessage(ex), ex);
 					}
 				}
 			}
@@ -2156,7 +2156,7 @@ namespace ceo190K {
 					}
 					catch (System.Exception ex)
 					{
-						throw new OperationException("", ErrorMessages.Y(ex), ex);
+						throw new OperationException("", ErrorMessages.FullMessage(ex), ex);
 					}
 				}
 			}
@@ -2205,12 +2205,12 @@ namespace ceo190K {
 				{
 					// Operators are joined with a comma and a space, unlike the function lists,
 					// which use a bare comma.
-					condition = operators.T() > 0;
+					condition = operators.Length() > 0;
 					if (condition)
 					{
-						operators.lq(", ");
+						operators.Append(", ");
 					}
-					operators.lq(supportedOperator);
+					operators.Append(supportedOperator);
 				}
 			}
 			rows.Add(SqlInfoRow("SUPPORTED_OPERATORS", operators.ToString()));
@@ -2331,9 +2331,9 @@ namespace ceo190K {
 									condition = j != 0;
 									if (condition)
 									{
-										joined.lq(",");
+										joined.Append(",");
 									}
-									joined.lq(items[j]);
+									joined.Append(items[j]);
 								}
 								rows.Add(OptionRow(System.Enum.GetName(typeof(EvdeFen.Sql.DbOptions), option), joined.ToString()));
 							}
@@ -2376,7 +2376,7 @@ namespace ceo190K {
 		/// </summary>
 		private static string FormatStringFunctions(string functions)
 		{
-			bool condition = AL.fM(functions);
+			bool condition = AL.IsNullOrEmpty(functions);
 			if (condition)
 			{
 				return "ASCII,CHAR,CONCAT,LEFT,LTRIM,REPLACE,RIGHT,RTRIM,SOUNDEX,SPACE,SUBSTRING";
@@ -2384,16 +2384,16 @@ namespace ceo190K {
 			else
 			{
 				TextBuilder joined = new TextBuilder();
-				string[] items = AL.mt(functions, ',');
+				string[] items = AL.SplitTrimmed(functions, ',');
 				foreach (string item in items)
 				{
 					string name = item.Trim();
-					condition = joined.T() > 0;
+					condition = joined.Length() > 0;
 					if (condition)
 					{
-						joined.lq(",");
+						joined.Append(",");
 					}
-					joined.lq(name.ToUpper());
+					joined.Append(name.ToUpper());
 				}
 				return joined.ToString();
 			}
@@ -2401,7 +2401,7 @@ namespace ceo190K {
 
 		private static string FormatNumericFunctions(string functions)
 		{
-			bool condition = AL.fM(functions);
+			bool condition = AL.IsNullOrEmpty(functions);
 			if (condition)
 			{
 				return "ABS,ACOS,ASIN,ATAN,CEILING,COS,COT,DEGREES,EXP,FLOOR,LOG,LOG10,PI,POWER,RADIANS,RAND,ROUND,SIGN,SIN,SQRT,TAN";
@@ -2409,16 +2409,16 @@ namespace ceo190K {
 			else
 			{
 				TextBuilder joined = new TextBuilder();
-				string[] items = AL.mt(functions, ',');
+				string[] items = AL.SplitTrimmed(functions, ',');
 				foreach (string item in items)
 				{
 					string name = item.Trim();
-					condition = joined.T() > 0;
+					condition = joined.Length() > 0;
 					if (condition)
 					{
-						joined.lq(",");
+						joined.Append(",");
 					}
-					joined.lq(name.ToUpper());
+					joined.Append(name.ToUpper());
 				}
 				return joined.ToString();
 			}
@@ -2426,7 +2426,7 @@ namespace ceo190K {
 
 		private static string FormatTimeDateFunctions(string functions)
 		{
-			bool condition = AL.fM(functions);
+			bool condition = AL.IsNullOrEmpty(functions);
 			if (condition)
 			{
 				return "CURRENT_DATE,CURRENT_TIMESTAMP,MONTH,YEAR";
@@ -2434,16 +2434,16 @@ namespace ceo190K {
 			else
 			{
 				TextBuilder joined = new TextBuilder();
-				string[] items = AL.mt(functions, ',');
+				string[] items = AL.SplitTrimmed(functions, ',');
 				foreach (string item in items)
 				{
 					string name = item.Trim();
-					condition = joined.T() > 0;
+					condition = joined.Length() > 0;
 					if (condition)
 					{
-						joined.lq(",");
+						joined.Append(",");
 					}
-					joined.lq(name.ToUpper());
+					joined.Append(name.ToUpper());
 				}
 				return joined.ToString();
 			}
@@ -2481,12 +2481,12 @@ namespace ceo190K {
 		/// </summary>
 		private static string IsUpdateable(EvdeFen.Sql.TableInfo table, string tableType)
 		{
-			bool condition = AL.fM(tableType);
+			bool condition = AL.IsNullOrEmpty(tableType);
 			if (condition)
 			{
 				tableType = table.GetTableType();
 			}
-			condition = AL.tS("VIEW", tableType);
+			condition = AL.EqualsIgnoreCase("VIEW", tableType);
 			bool defaultValue;
 			if (condition)
 			{
@@ -2496,7 +2496,7 @@ namespace ceo190K {
 			{
 				defaultValue = true;
 			}
-			return AL.tH(table.GetExtraInfo("IsUpdateable"), defaultValue) ? "true" : "false";
+			return AL.ParseBool(table.GetExtraInfo("IsUpdateable"), defaultValue) ? "true" : "false";
 		}
 
 		private static string[] GetSupportedOperators()
@@ -2590,7 +2590,7 @@ namespace ceo190K {
 					condition = StatementParameters.Q(expressions[i]);
 					if (condition)
 					{
-						EvdeFen.Sql.QueryParameter parameter = QueryHelpers.G(parameters, ((EvdeFen.Sql.SqlValueExpression)expressions[i]).GetParameterName());
+						EvdeFen.Sql.QueryParameter parameter = QueryHelpers.FindParameter(parameters, ((EvdeFen.Sql.SqlValueExpression)expressions[i]).GetParameterName());
 						condition = parameter == null;
 						if (condition)
 						{
@@ -2635,7 +2635,7 @@ namespace ceo190K {
 				while (enumerator.MoveNext())
 				{
 					EvdeFen.Sql.SqlColumn column = enumerator.Current;
-					condition = !StringHelpers.I(name, column.GetAlias()) && !StringHelpers.I(name, column.GetColumnName());
+					condition = !StringHelpers.EqualsIgnoreCase(name, column.GetAlias()) && !StringHelpers.EqualsIgnoreCase(name, column.GetColumnName());
 					if (condition)
 					{
 						continue;
@@ -2650,7 +2650,7 @@ namespace ceo190K {
 				enumerator.Dispose();
 			}
 			string value = EvaluateCriteria(statement, columnName, parameters, matchPattern);
-			condition = value == null && !StringHelpers.I(columnName, alias);
+			condition = value == null && !StringHelpers.EqualsIgnoreCase(columnName, alias);
 			string result;
 			if (condition)
 			{
@@ -2667,7 +2667,7 @@ namespace ceo190K {
 		private string EvaluateCriteria(EvdeFen.Sql.SqlQueryStatement statement, string name, EvdeFen.Sql.QueryParameterCollection parameters, bool matchPattern)
 		{
 			bool condition;
-			EvdeFen.Sql.SqlExpression expression = QueryHelpers.m(statement.GetCriteria(), name, matchPattern);
+			EvdeFen.Sql.SqlExpression expression = QueryHelpers.FirstComparisonValue(statement.GetCriteria(), name, matchPattern);
 			condition = expression == null;
 			string result;
 			if (condition)
@@ -2681,7 +2681,7 @@ namespace ceo190K {
 				{
 					// A parameter reference with no matching parameter fails with a 400 error
 					// instead of being treated as absent.
-					EvdeFen.Sql.QueryParameter parameter = QueryHelpers.G(parameters, ((EvdeFen.Sql.SqlValueExpression)expression).GetParameterName());
+					EvdeFen.Sql.QueryParameter parameter = QueryHelpers.FindParameter(parameters, ((EvdeFen.Sql.SqlValueExpression)expression).GetParameterName());
 					condition = parameter == null;
 					if (condition)
 					{

@@ -32,13 +32,13 @@ namespace ceo190K
          // set up variables
          H();
 
-         if (AL.x())
+         if (AL.IsMacOS())
          {
-            AL.mz(mirorelBox, null);
+            AL.UsePlatformHttpClient(mirorelBox, null);
             m.xT("UsePlatformHTTPClient=true");
          }
          string platform = (O.nU("platform").Equals("Exchange_Online")) ? "Exchange2013_SP1" : O.nU("platform");
-         string folderName = AL.tN(O.nU("folderdisplayname"), null);
+         string folderName = AL.DefaultIfEmpty(O.nU("folderdisplayname"), null);
          // folderdisplayname is lowered here without a null check, so the input has to be present.
          string folderNameLower = folderName.ToLower();
          bool folderDistinguished = DistinguishedFolders.Split(',').Contains(folderNameLower);
@@ -50,7 +50,7 @@ namespace ceo190K
             {
             // set up request based on distinguished folder name
             folderName = folderNameLower;
-            var_IN.r(AL.mb(@"<?xml version=""1.0"" encoding=""utf-8""?>
+            var_IN.r(AL.Format(@"<?xml version=""1.0"" encoding=""utf-8""?>
 <soap:Envelope xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance""
                xmlns:m=""http://schemas.microsoft.com/exchange/services/2006/messages""
                xmlns:t=""http://schemas.microsoft.com/exchange/services/2006/types""
@@ -76,7 +76,7 @@ namespace ceo190K
             // get folder ID based on folder display name
             folderName = GetFolderID(mirorelBox, platform);
             // set up request based on folder ID
-            var_IN.r(AL.mb(@"<?xml version=""1.0"" encoding=""utf-8""?>
+            var_IN.r(AL.Format(@"<?xml version=""1.0"" encoding=""utf-8""?>
 <soap:Envelope xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance""
                xmlns:m=""http://schemas.microsoft.com/exchange/services/2006/messages""
                xmlns:t=""http://schemas.microsoft.com/exchange/services/2006/types""
@@ -118,11 +118,11 @@ namespace ceo190K
 
             // Reading ResponseClass together with ResponseCode lets a failed move come back as row
             // data instead of an exception. ItemId and ChangeKey are read only from Message items.
-            fieldXPathsByXPath.j("/Envelope/Body/MoveItemResponse/ResponseMessages/MoveItemResponseMessage@ResponseClass", "ResponseClass");
-            fieldXPathsByXPath.j("/Envelope/Body/MoveItemResponse/ResponseMessages/MoveItemResponseMessage/ResponseCode", "ResponseCode");
-            fieldXPathsByXPath.j("/Envelope/Body/MoveItemResponse/ResponseMessages/MoveItemResponseMessage/MessageText", "MessageText");
-            fieldXPathsByXPath.j("/Envelope/Body/MoveItemResponse/ResponseMessages/MoveItemResponseMessage/Items/Message/ItemId@Id", "ItemId");
-            fieldXPathsByXPath.j("/Envelope/Body/MoveItemResponse/ResponseMessages/MoveItemResponseMessage/Items/Message/ItemId@ChangeKey", "ChangeKey");
+            fieldXPathsByXPath.Put("/Envelope/Body/MoveItemResponse/ResponseMessages/MoveItemResponseMessage@ResponseClass", "ResponseClass");
+            fieldXPathsByXPath.Put("/Envelope/Body/MoveItemResponse/ResponseMessages/MoveItemResponseMessage/ResponseCode", "ResponseCode");
+            fieldXPathsByXPath.Put("/Envelope/Body/MoveItemResponse/ResponseMessages/MoveItemResponseMessage/MessageText", "MessageText");
+            fieldXPathsByXPath.Put("/Envelope/Body/MoveItemResponse/ResponseMessages/MoveItemResponseMessage/Items/Message/ItemId@Id", "ItemId");
+            fieldXPathsByXPath.Put("/Envelope/Body/MoveItemResponse/ResponseMessages/MoveItemResponseMessage/Items/Message/ItemId@ChangeKey", "ChangeKey");
 
             // 2007, 2010 and 2013
             writer.P(fieldXPathsByXPath, "/Envelope/Body/MoveItemResponse/ResponseMessages/MoveItemResponseMessage",false);
@@ -132,15 +132,15 @@ namespace ceo190K
          }
          catch (Exception e)
          {
-            if ( !AL.fM(responseString) && responseString.IndexOf("<s:Fault>") > -1)
+            if ( !AL.IsNullOrEmpty(responseString) && responseString.IndexOf("<s:Fault>") > -1)
             {
-               fieldXPathsByXPath.j("/Envelope/Body/Fault/faultcode", "ResponseCode");
-               fieldXPathsByXPath.j("/Envelope/Body/Fault/faultstring", "MessageText");
+               fieldXPathsByXPath.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
+               fieldXPathsByXPath.Put("/Envelope/Body/Fault/faultstring", "MessageText");
                writer.o("");
                writer.P(fieldXPathsByXPath, "/Envelope/Body/Fault",false);
                writer.m(responseString);
                SimpleList<OperationItem> responseCodeErrorCnodes = writer.Y() as SimpleList<OperationItem>;
-               e = new OperationException("ExchangeError [" + responseCodeErrorCnodes.FP(0).nX("ResponseCode") + "]", responseCodeErrorCnodes.FP(0).nX("MessageText"));
+               e = new OperationException("ExchangeError [" + responseCodeErrorCnodes.Get(0).nX("ResponseCode") + "]", responseCodeErrorCnodes.Get(0).nX("MessageText"));
             }
             throw new WrappedOperationException(e);
          }
@@ -163,7 +163,7 @@ namespace ceo190K
          string FolderID = "";
 
             OperationItem a = mirorelBox.qJ();
-            AL.OW(mirorelBox.qa(), a, false);
+            AL.CopyAttributes(mirorelBox.qa(), a, false);
                a.yh("foldername", a.nX("folderdisplayname"));
          a.yh("select", "DisplayName,FolderId");
          a.yh("fieldname#", "DisplayName");
@@ -183,7 +183,7 @@ namespace ceo190K
 
             for (int i = 0; i < processXRes.Length; i++)
             {
-            if (!AL.fM(processXRes[i].nX("displayname")))
+            if (!AL.IsNullOrEmpty(processXRes[i].nX("displayname")))
             {
                FolderID = processXRes[i].nX("folderid");
 
@@ -191,7 +191,7 @@ namespace ceo190K
          }
 
          // An empty result means no folder matched, which is reported as 404.
-         if (AL.tS(FolderID, ""))
+         if (AL.EqualsIgnoreCase(FolderID, ""))
          {
             throw new OperationException("404", "The folder specified, does not exist.");
          }

@@ -33,8 +33,8 @@ namespace ceo190K {
 
             // Table info is fetched only when a table is named and either views or resource URLs
             // need it.
-            if (!AL.fM(tableName) && (navigationPropertiesAsViews || allowResourceUrl)) {
-                tableInfo = QueryHelpers.Y(connection, connection.nU("tablename"), true);
+            if (!AL.IsNullOrEmpty(tableName) && (navigationPropertiesAsViews || allowResourceUrl)) {
+                tableInfo = QueryHelpers.FindTable(connection, connection.nU("tablename"), true);
             }
 
             ODataMetadataOperation reader = new ODataMetadataOperation();
@@ -42,7 +42,7 @@ namespace ceo190K {
             bool isNavigationTable = false;
             // For navigation tables the entityset and resource URL properties are not set before
             // Ud is called.
-            if (tableInfo != null && (AL.tS(tableInfo.GetExtraInfo("other:TableKind"), "navigation_set") || AL.tS(tableInfo.GetExtraInfo("other:TableKind"), "navigation_single"))) {
+            if (tableInfo != null && (AL.EqualsIgnoreCase(tableInfo.GetExtraInfo("other:TableKind"), "navigation_set") || AL.EqualsIgnoreCase(tableInfo.GetExtraInfo("other:TableKind"), "navigation_single"))) {
                 isNavigationTable = true;
                 connection.Ud(reader, w);
             } else {
@@ -53,7 +53,7 @@ namespace ceo190K {
 
                 if (allowResourceUrl) {
                     w.yh("_odataserviceurl", ddd.GetConnectionProperty("_odataserviceurl"));
-                    isResourceUrl = tableInfo != null && AL.tH(tableInfo.GetExtraInfo("other:IsResourceURL"), false);
+                    isResourceUrl = tableInfo != null && AL.ParseBool(tableInfo.GetExtraInfo("other:IsResourceURL"), false);
                     if (isResourceUrl) {
                         w.yh("_odatatablefeeddata", ddd.GetConnectionProperty("_odatatablefeeddata"));
                     } else {
@@ -66,7 +66,7 @@ namespace ceo190K {
 
             columnSize = ddd.GetConnectionProperty("ColumnSize");
             defaultColumnSize = ddd.GetConnectionProperty("DefaultColumnSize");
-            if (!AL.fM(tableName)) {
+            if (!AL.IsNullOrEmpty(tableName)) {
                 LoadTableHrefs();
             }
 
@@ -76,8 +76,8 @@ namespace ceo190K {
 
                 foreach (TableInfo table in tables) {
                     // Only tables whose real name differs from their listed name are remapped.
-                    if (!AL.fM(table.GetExtraInfo("other:TableRealName")) && !AL.tS(table.GetExtraInfo("other:TableRealName"), table.GetTableName())) {
-                        realTableNames.tk(table.GetExtraInfo("other:TableRealName"), table.GetTableName());
+                    if (!AL.IsNullOrEmpty(table.GetExtraInfo("other:TableRealName")) && !AL.EqualsIgnoreCase(table.GetExtraInfo("other:TableRealName"), table.GetTableName())) {
+                        realTableNames.Put(table.GetExtraInfo("other:TableRealName"), table.GetTableName());
                     }
                 }
             } catch (Exception) {
@@ -89,11 +89,11 @@ namespace ceo190K {
 
             // With neither an entity type nor a table name, every entity set is listed. Navigation
             // tables skip the two single-table cases.
-            if (AL.fM(entityTypeName) && AL.fM(odataTableName)) {
+            if (AL.IsNullOrEmpty(entityTypeName) && AL.IsNullOrEmpty(odataTableName)) {
                 this.AddAllTables(metadata, connection);
-            } else if (!isNavigationTable && !AL.fM(entityTypeName) && !AL.fM(odataTableName)) {
+            } else if (!isNavigationTable && !AL.IsNullOrEmpty(entityTypeName) && !AL.IsNullOrEmpty(odataTableName)) {
                 this.AddEntityTypeTable(metadata, connection, entityTypeName, odataTableName, null);
-            } else if (!isNavigationTable && !AL.fM(odataTableName)) {
+            } else if (!isNavigationTable && !AL.IsNullOrEmpty(odataTableName)) {
                 this.AddNamedTable(metadata, connection, odataTableName);
             }
 
@@ -103,7 +103,7 @@ namespace ceo190K {
             }
 
             // The detected OData version is stored only if none is recorded yet.
-            if (AL.fM(ddd.GetConnectionProperty("_DetectedODataVersion"))) {
+            if (AL.IsNullOrEmpty(ddd.GetConnectionProperty("_DetectedODataVersion"))) {
                 ddd.SetConnectionProperty("_DetectedODataVersion", metadata.I + "");
             }
         }
@@ -114,17 +114,17 @@ namespace ceo190K {
 
                 foreach (TableInfo table in tables) {
                     string href = table.GetExtraInfo("other:TableHref");
-                    if (!AL.fM(href)) {
+                    if (!AL.IsNullOrEmpty(href)) {
                         // Href trimming keeps the last path segment. "a/b/Orders/" loses its
                         // trailing slash and becomes "Orders", which is then mapped to the table
                         // name.
                         if (href.LastIndexOf('/') == href.Length - 1) {
-                            href = StringHelpers.V(href, 0, href.Length - 1);
+                            href = StringHelpers.Substring(href, 0, href.Length - 1);
                         }
                         if (href.LastIndexOf('/') > -1 && href.LastIndexOf('/') != href.Length - 1) {
-                            href = StringHelpers.V(href, href.LastIndexOf('/') + 1);
+                            href = StringHelpers.Substring(href, href.LastIndexOf('/') + 1);
                         }
-                        hrefTableNames.tk(href, table.GetTableName());
+                        hrefTableNames.Put(href, table.GetTableName());
                     }
                 }
             } catch (Exception ex) {
@@ -164,9 +164,9 @@ namespace ceo190K {
             foreach (EdmSchema root in metadata.U) {
                 EdmEntityType entity = null;
                 if (root.B.ContainsKey(entityType)) {
-                    entity = root.B.E(entityType);
+                    entity = root.B.Get(entityType);
                 } else if (root.B.ContainsKey(root.I + "." + entityType)) {
-                    entity = root.B.E(root.I + "." + entityType);
+                    entity = root.B.Get(root.I + "." + entityType);
                 }
                 if (entity != null) {
                     if (dda) {
@@ -192,7 +192,7 @@ namespace ceo190K {
             foreach (EdmSchema root in metadata.U) {
                 EdmEntitySet link = null;
                 foreach (EdmEntitySet candidate in root.O) {
-                    if (AL.tS(candidate.K, table)) {
+                    if (AL.EqualsIgnoreCase(candidate.K, table)) {
                         link = candidate;
                         break;
                     }
@@ -218,7 +218,7 @@ namespace ceo190K {
         /// entity's own properties. Only the first schema that resolves the base type is used.
         /// </summary>
         protected internal virtual void AddEntityColumns(EdmModel metadata, OperationContext connection, string table, EdmEntityType entity, EdmSchema root, EdmEntitySet link, string entityType) {
-            if (!AL.fM(entity.k)) {
+            if (!AL.IsNullOrEmpty(entity.k)) {
                 foreach (EdmSchema candidate in metadata.U) {
                     EdmEntityType baseEntity = ODataRequestBuilder.Z(candidate, entity.k);
                     if (baseEntity != null) {
@@ -246,7 +246,7 @@ namespace ceo190K {
                 }
             }
 
-            ICursor<ODataColumn> columnEnumerator = columns.C();
+            ICursor<ODataColumn> columnEnumerator = columns.GetCursor();
             try {
                 while (columnEnumerator.MoveNext()) {
                     WriteColumn(columnEnumerator.Current);
@@ -269,11 +269,11 @@ namespace ceo190K {
                         // A view name is the resolved parent table, an underscore and the
                         // navigation property name, for example Orders_Customer.
                         string viewName = this.ResolveTableName(link.K) + "_" + navProperty.P;
-                        viewName = ODataRequestBuilder.bL(useSimpleNames ? AL.fi(viewName) : viewName);
+                        viewName = ODataRequestBuilder.bL(useSimpleNames ? AL.LastNamePart(viewName) : viewName);
                         SimpleList<ODataColumn> columns = new SimpleList<ODataColumn>();
                         // The navigation property's own namespace is used when present, and
                         // otherwise the parent entity's namespace.
-                        EdmEntityType target = this.FindNavigationEntity(metadata, navProperty, !AL.fM(navProperty.Q) ? navProperty.Q : link.b.G);
+                        EdmEntityType target = this.FindNavigationEntity(metadata, navProperty, !AL.IsNullOrEmpty(navProperty.Q) ? navProperty.Q : link.b.G);
                         if (target == null) {
                             continue;
                         }
@@ -288,7 +288,7 @@ namespace ceo190K {
                             AddParentKeyColumns(metadata, link.K, target, viewName, columns, link.b);
                         }
 
-                        ICursor<ODataColumn> columnEnumerator = columns.C();
+                        ICursor<ODataColumn> columnEnumerator = columns.GetCursor();
                         try {
                             while (columnEnumerator.MoveNext()) {
                                 WriteColumn(columnEnumerator.Current);
@@ -308,10 +308,10 @@ namespace ceo190K {
         protected internal void AddParentKeyColumns(EdmModel metadata, string parentTable, EdmEntityType target, string viewName, SimpleList<ODataColumn> columns, EdmEntityType parentEntity) {
             // Parent base types are resolved first, by direct key lookup in each schema, so
             // inherited keys are included.
-            if (!AL.fM(parentEntity.k)) {
+            if (!AL.IsNullOrEmpty(parentEntity.k)) {
                 foreach (EdmSchema root in metadata.U) {
                     if (root.B.ContainsKey(parentEntity.k)) {
-                        AddParentKeyColumns(metadata, parentTable, target, viewName, columns, root.B.E(parentEntity.k));
+                        AddParentKeyColumns(metadata, parentTable, target, viewName, columns, root.B.Get(parentEntity.k));
                         break;
                     }
                 }
@@ -341,19 +341,19 @@ namespace ceo190K {
         }
 
         private void CopyExtraProperties(ODataColumn column, TypedHashtable<string, string> properties) {
-            KeyCursor keys = properties.I();
-            while (keys.nM()) {
+            KeyCursor keys = properties.GetKeyCursor();
+            while (keys.MoveNext()) {
                 if (column.dgm == null) {
                     column.dgm = new TypedHashtable<string, string>();
                 }
 
-                string key = (string)keys.nd();
-                column.dgm.tk(key, properties.E(key));
+                string key = (string)keys.Key();
+                column.dgm.Put(key, properties.Get(key));
             }
         }
 
         protected internal void AddBaseTypeColumns(SimpleList<ODataColumn> columns, EdmModel metadata, string table, EdmEntityType entity, EdmProperty property, string prefix, string typePath, bool expandComplex, string columnTable, TypedHashtable<string, bool> visited, string entityType) {
-            if (!AL.fM(entity.k)) {
+            if (!AL.IsNullOrEmpty(entity.k)) {
                 foreach (EdmSchema root in metadata.U) {
                     EdmEntityType baseEntity = ODataRequestBuilder.Z(root, entity.k);
                     if (baseEntity != null) {
@@ -376,7 +376,7 @@ namespace ceo190K {
                 // Each top-level property gets its own map, so the same complex type still expands
                 // under different properties.
                 if (expandComplex && !visited.ContainsKey(complexTypeName)) {
-                    visited.tk(complexTypeName, true);
+                    visited.Put(complexTypeName, true);
 
                     foreach (EdmProperty child in property.t.R) {
                         // Each nesting level adds "name." to the prefix and "type|" to the type
@@ -396,8 +396,8 @@ namespace ceo190K {
         /// index 0, keys end up in reverse order. For keys A then B the list starts B, A.
         /// </summary>
         private void InsertColumn(ODataColumn column, SimpleList<ODataColumn> columns) {
-            if (column.dgi && columns.f() > 0) {
-                columns.A(0, column);
+            if (column.dgi && columns.Size() > 0) {
+                columns.Insert(0, column);
             } else {
                 columns.Add(column);
             }
@@ -426,21 +426,21 @@ namespace ceo190K {
                 column.h = typePath + property.e;
             }
 
-            column.dgd = EdmTypes.V(property.e);
+            column.dgd = EdmTypes.ToDataType(property.e);
             column.b = false;
             column.dge = null;
             column.E = this.GetColumnSize(column.h, columnSize, defaultColumnSize, property.w);
             column.H = property.a;
             column.t = property.x;
             column.R = property.U;
-            column.v = !AL.fM(entityType) ? StripNamespace(entityType) : StripNamespace(entity.M);
+            column.v = !AL.IsNullOrEmpty(entityType) ? StripNamespace(entityType) : StripNamespace(entity.M);
             column.j = entity.G;
             column.dgh = property.E;
             if (property.t != null && (property.t is EdmEnumType)) {
                 column.S = true;
             }
 
-            if (AL.fM(prefix)) {
+            if (AL.IsNullOrEmpty(prefix)) {
                 for (int i = 0; i < entity.U.V(); i++) {
                     EdmNavigationProperty navProperty = entity.U.H(i);
                     if (navProperty.K == null) {
@@ -454,7 +454,7 @@ namespace ceo190K {
                         // this column. It skips the case where the constraint already points back
                         // at this same table and column. After the first matching constraint the
                         // loop over this navigation property's constraints ends.
-                        if (!AL.fM(dependentName) && dependentName.Equals(column.f) && (!constraint.C.Equals(column.q) || !constraint.J.Equals(column.A))) {
+                        if (!AL.IsNullOrEmpty(dependentName) && dependentName.Equals(column.f) && (!constraint.C.Equals(column.q) || !constraint.J.Equals(column.A))) {
                             EdmAssociation association = constraint.Q;
                             string targetSet = null;
                             string targetType = null;
@@ -469,7 +469,7 @@ namespace ceo190K {
                             // does not run at all when no association end matched.
                             for (int k = 0; k < metadata.U.V() && targetSet == null && targetType != null; k++) {
                                 if (metadata.U.H(k).Y.ContainsKey(targetType)) {
-                                    targetSet = metadata.U.H(k).Y.E(targetType).K;
+                                    targetSet = metadata.U.H(k).Y.Get(targetType).K;
                                     break;
                                 }
                             }
@@ -491,7 +491,7 @@ namespace ceo190K {
                             break;
                         }
 
-                        if (!AL.fM(constraint.p) && column.f.Equals(constraint.p)) {
+                        if (!AL.IsNullOrEmpty(constraint.p) && column.f.Equals(constraint.p)) {
                             EdmEntitySet target = this.FindNavigationTarget(metadata, navProperty, entity.G);
 
                             if (target != null) {
@@ -539,9 +539,9 @@ namespace ceo190K {
             bool isExposed = false;
             // When the navigation property has no entity set, the set bound on the link is used.
             // Only a non-empty value from the link counts as exposed.
-            if (AL.fM(column.P) && link != null && link.d.ContainsKey(navProperty.P)) {
-                column.P = link.d.E(navProperty.P);
-                if (!AL.fM(column.P)) {
+            if (AL.IsNullOrEmpty(column.P) && link != null && link.d.ContainsKey(navProperty.P)) {
+                column.P = link.d.Get(navProperty.P);
+                if (!AL.IsNullOrEmpty(column.P)) {
                     isExposed = true;
                 }
             }
@@ -551,14 +551,14 @@ namespace ceo190K {
             column.dgj = navProperty.C;
             // If there is still no exposed set, the set is looked up from the navigation type. If
             // found, it replaces any earlier value.
-            if (AL.fM(column.P) || !isExposed) {
+            if (AL.IsNullOrEmpty(column.P) || !isExposed) {
                 EdmEntitySet target = this.FindNavigationTarget(metadata, navProperty, column.j);
                 if (target != null) {
                     column.P = target.K;
                     isExposed = true;
                 }
             }
-            if (!AL.fM(column.P) && isExposed) {
+            if (!AL.IsNullOrEmpty(column.P) && isExposed) {
                 column.X = column.P;
             }
 
@@ -567,27 +567,27 @@ namespace ceo190K {
 
         private EdmEntitySet FindNavigationTarget(EdmModel metadata, EdmNavigationProperty navProperty, string schemaNamespace) {
             EdmEntitySet target = null;
-            if (!AL.fM(navProperty.R)) {
+            if (!AL.IsNullOrEmpty(navProperty.R)) {
                 string typeName = navProperty.R;
                 if (navProperty.R.IndexOf('.') > 0) {
                     // The navigation type is split at its last dot. "NS.Sub.Order" gives namespace
                     // "NS.Sub" and type "Order". A dot at index 0 does not trigger a split.
-                    schemaNamespace = StringHelpers.V(typeName, 0, typeName.LastIndexOf('.'));
-                    typeName = StringHelpers.V(typeName, typeName.LastIndexOf('.') + 1);
+                    schemaNamespace = StringHelpers.Substring(typeName, 0, typeName.LastIndexOf('.'));
+                    typeName = StringHelpers.Substring(typeName, typeName.LastIndexOf('.') + 1);
                 }
 
                 foreach (EdmSchema root in metadata.U) {
                     if (root.I.Equals(schemaNamespace) || root.C.Equals(schemaNamespace)) {
                         if (root.Y.ContainsKey(typeName)) {
-                            target = root.Y.E(typeName);
+                            target = root.Y.Get(typeName);
                         } else if (root.Y.ContainsKey(root.I + "." + typeName)) {
-                            target = root.Y.E(root.I + "." + typeName);
+                            target = root.Y.Get(root.I + "." + typeName);
                         } else if (root.Y.ContainsKey(root.C + "." + typeName)) {
-                            target = root.Y.E(root.C + "." + typeName);
+                            target = root.Y.Get(root.C + "." + typeName);
                         }
                     } else {
                         if (root.Y.ContainsKey(schemaNamespace + "." + typeName)) {
-                            target = root.Y.E(schemaNamespace + "." + typeName);
+                            target = root.Y.Get(schemaNamespace + "." + typeName);
                         }
                     }
                     if (target != null) {
@@ -600,28 +600,28 @@ namespace ceo190K {
 
         private EdmEntityType FindNavigationEntity(EdmModel metadata, EdmNavigationProperty navProperty, string schemaNamespace) {
             EdmEntityType entity = null;
-            if (!AL.fM(navProperty.R)) {
+            if (!AL.IsNullOrEmpty(navProperty.R)) {
                 string typeName = navProperty.R;
                 // Uses the same last-dot split as FindNavigationTarget. The full name,
                 // namespace-qualified name and both schema aliases are tried in that order.
                 if (navProperty.R.IndexOf('.') > 0) {
-                    schemaNamespace = StringHelpers.V(typeName, 0, typeName.LastIndexOf('.'));
-                    typeName = StringHelpers.V(typeName, typeName.LastIndexOf('.') + 1);
+                    schemaNamespace = StringHelpers.Substring(typeName, 0, typeName.LastIndexOf('.'));
+                    typeName = StringHelpers.Substring(typeName, typeName.LastIndexOf('.') + 1);
                 }
 
                 foreach (EdmSchema root in metadata.U) {
                     if (root.I.Equals(schemaNamespace) || root.C.Equals(schemaNamespace)) {
                         if (root.B.ContainsKey(navProperty.R)) {
-                            entity = root.B.E(navProperty.R);
+                            entity = root.B.Get(navProperty.R);
                             break;
                         } else if (root.B.ContainsKey(schemaNamespace + "." + navProperty.R)) {
-                            entity = root.B.E(schemaNamespace + "." + navProperty.R);
+                            entity = root.B.Get(schemaNamespace + "." + navProperty.R);
                             break;
                         } else if (root.B.ContainsKey(root.I + "." + typeName)) {
-                            entity = root.B.E(root.I + "." + typeName);
+                            entity = root.B.Get(root.I + "." + typeName);
                             break;
                         } else if (root.B.ContainsKey(root.C + "." + typeName)) {
-                            entity = root.B.E(root.C + "." + typeName);
+                            entity = root.B.Get(root.C + "." + typeName);
                             break;
                         }
                     }
@@ -637,7 +637,7 @@ namespace ceo190K {
         private string StripNamespace(string name) {
             string result;
             if (name.IndexOf('.') > 0) {
-                result = StringHelpers.V(name, name.IndexOf('.') + 1);
+                result = StringHelpers.Substring(name, name.IndexOf('.') + 1);
             } else {
                 result = name;
             }
@@ -689,10 +689,10 @@ namespace ceo190K {
         /// for time types or 36 for Guid, and otherwise DefaultColumnSize or empty.
         /// </summary>
         private string GetColumnSize(string dataType, string configuredSize, string defaultSize, string maxLength) {
-            string size = AL.fM(defaultSize) ? "" : defaultSize;
-            if (!AL.fM(configuredSize)) {
+            string size = AL.IsNullOrEmpty(defaultSize) ? "" : defaultSize;
+            if (!AL.IsNullOrEmpty(configuredSize)) {
                 size = configuredSize;
-            } else if (!AL.fM(maxLength) && AL.Mc(maxLength)) {
+            } else if (!AL.IsNullOrEmpty(maxLength) && AL.IsWholeNumber(maxLength)) {
                 size = maxLength;
             } else if (dataType.EndsWith("Edm.Time") || dataType.EndsWith("Edm.TimeOfDay")) {
                 size = "60";
@@ -704,7 +704,7 @@ namespace ceo190K {
 
         protected internal virtual void AddPseudoColumns(string entityType, string schemaNamespace, string table) {
             string pseudoColumns = ddd.GetConnectionProperty("pseudocolumns");
-            if (!AL.fM(pseudoColumns)) {
+            if (!AL.IsNullOrEmpty(pseudoColumns)) {
                 // Filter, DirectURL, HTTPMethod and URLType are added only when the pseudocolumns
                 // setting contains "*". Each is skipped if a real column already uses that name.
                 if (pseudoColumns.Contains("*")) {
@@ -785,16 +785,16 @@ namespace ceo190K {
         /// Href segments are mapped back to their table names. Other names pass through unchanged.
         /// </summary>
         private string ResolveTableName(string name) {
-            return hrefTableNames.ContainsKey(name) ? hrefTableNames.E(name) : name;
+            return hrefTableNames.ContainsKey(name) ? hrefTableNames.Get(name) : name;
         }
 
         protected internal virtual void WriteColumn(ODataColumn column) {
             if (realTableNames.ContainsKey(column.I)) {
-                column.I = realTableNames.E(column.I);
+                column.I = realTableNames.Get(column.I);
             }
 
             // When Etag support is on, the Etag column is marked as usable in WHERE clauses.
-            if (ddb && AL.tS(column.A, "etag")) {
+            if (ddb && AL.EqualsIgnoreCase(column.A, "etag")) {
                 dcy.Ul("other:IsValidInWhere", "true");
             }
 
@@ -853,22 +853,22 @@ namespace ceo190K {
                 dcy.Ul("other:isnavigation", "true");
             }
 
-            if (!AL.fM(column.P)) {
+            if (!AL.IsNullOrEmpty(column.P)) {
                 dcy.Ul("other:navigationentityset", column.P);
             }
 
             // A navigation target that is exposed as a table is named as the child table. One that
             // has a set but is not exposed is marked NOTEXPOSED.
-            if (!AL.fM(column.X)) {
+            if (!AL.IsNullOrEmpty(column.X)) {
                 dcy.Ul("other:navgationreftable", column.X);
                 dcy.Ul("other:childtable", column.X);
-            } else if (!AL.fM(column.P)) {
+            } else if (!AL.IsNullOrEmpty(column.P)) {
                 dcy.Ul("other:childtable", "NOTEXPOSED");
             }
 
             // The collection flag is written unless it is exactly "false", which includes lists
             // such as "false,true".
-            if (!AL.tS(column.M, "false")) {
+            if (!AL.EqualsIgnoreCase(column.M, "false")) {
                 dcy.Ul("other:naviscollection", column.M);
             }
 
@@ -888,11 +888,11 @@ namespace ceo190K {
                 dcy.Ul("other:reflectvalue", "true");
             }
 
-            if (!AL.fM(column.G)) {
+            if (!AL.IsNullOrEmpty(column.G)) {
                 dcy.Ul("other:parententityset", column.G);
             }
 
-            if (!AL.fM(column.O)) {
+            if (!AL.IsNullOrEmpty(column.O)) {
                 dcy.Ul("other:navproperty", column.O);
             }
 

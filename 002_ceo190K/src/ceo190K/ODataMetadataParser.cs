@@ -25,7 +25,7 @@ namespace ceo190K {
         public ODataMetadataParser(OperationContext settings) {
             dfv = settings;
             string url = settings.nU("url");
-            if (!AL.fM(settings.nU(""))) {
+            if (!AL.IsNullOrEmpty(settings.nU(""))) {
                 url = settings.nU("");
             }
             if (!url.EndsWith("/")) {
@@ -45,8 +45,8 @@ namespace ceo190K {
             serviceUrl = url;
             metadata = new EdmModel();
             metadata.K = url;
-            getAnnotations = AL.tH(settings.nU("getannotations"), false);
-            getFunctions = AL.tH(settings.nU("getfunctions"), false);
+            getAnnotations = AL.ParseBool(settings.nU("getannotations"), false);
+            getFunctions = AL.ParseBool(settings.nU("getfunctions"), false);
             B = new XmlEventReader();
             B.L(this);
             B.Q(false);
@@ -106,43 +106,43 @@ namespace ceo190K {
         }
 
         public static string r(string url) {
-            if (AL.fM(url)) {
+            if (AL.IsNullOrEmpty(url)) {
                 return "-1.0";
             }
             if (!url.EndsWith("/")) {
                 url += "/";
             }
-            return capabilityCache.ContainsKey(url) ? capabilityCache.E(url).n : null;
+            return capabilityCache.ContainsKey(url) ? capabilityCache.Get(url).n : null;
         }
 
         public static bool T(string url) {
-            if (AL.fM(url)) {
+            if (AL.IsNullOrEmpty(url)) {
                 return false;
             }
             if (!url.EndsWith("/")) {
                 url += "/";
             }
-            return capabilityCache.ContainsKey(url) ? capabilityCache.E(url).P : false;
+            return capabilityCache.ContainsKey(url) ? capabilityCache.Get(url).P : false;
         }
 
         public static bool S(string url) {
-            if (AL.fM(url)) {
+            if (AL.IsNullOrEmpty(url)) {
                 return false;
             }
             if (!url.EndsWith("/")) {
                 url += "/";
             }
-            return capabilityCache.ContainsKey(url) ? capabilityCache.E(url).b : false;
+            return capabilityCache.ContainsKey(url) ? capabilityCache.Get(url).b : false;
         }
 
         public static bool m(string url) {
-            if (AL.fM(url)) {
+            if (AL.IsNullOrEmpty(url)) {
                 return false;
             }
             if (!url.EndsWith("/")) {
                 url += "/";
             }
-            return capabilityCache.ContainsKey(url) ? capabilityCache.E(url).d : false;
+            return capabilityCache.ContainsKey(url) ? capabilityCache.Get(url).d : false;
         }
 
         public void gM() {
@@ -150,26 +150,26 @@ namespace ceo190K {
                 if (parseError is OperationException) {
                     throw (OperationException)parseError;
                 }
-                throw new OperationException("xml", AL.QK(parseError));
+                throw new OperationException("xml", AL.ErrorMessage(parseError));
             }
             metadata.I = dga;
-            bool sortColumns = AL.tH(dfv.nU("sortcolumns"), true);
+            bool sortColumns = AL.ParseBool(dfv.nU("sortcolumns"), true);
             if (includeEntityTypes) {
-                for (int index = 0; index < pendingComplexTypes.u(); index++) {
-                    EdmPendingComplexType pending = (EdmPendingComplexType)pendingComplexTypes.B(index);
+                for (int index = 0; index < pendingComplexTypes.Size(); index++) {
+                    EdmPendingComplexType pending = (EdmPendingComplexType)pendingComplexTypes.Get(index);
                     EdmProperty pendingColumn = pending.j;
                     foreach (EdmSchema schema in metadata.U) {
                         if (schema.i.ContainsKey(pending.R)) {
-                            ApplyComplexType(schema.i.E(pending.R), pendingColumn, pending.g);
+                            ApplyComplexType(schema.i.Get(pending.R), pendingColumn, pending.g);
                         }
                     }
                 }
             }
             foreach (EdmSchema schema in metadata.U) {
                 schema.O.Sort(new EdmEntitySet());
-                KeyCursor keys = schema.B.I();
-                while (keys.nM()) {
-                    EdmEntityType entityType = schema.B.E((string)keys.nd());
+                KeyCursor keys = schema.B.GetKeyCursor();
+                while (keys.MoveNext()) {
+                    EdmEntityType entityType = schema.B.Get((string)keys.Key());
                     foreach (EdmProperty column in entityType.K) {
                         if (entityType.h.Contains(column.u) || entityType.h.Contains(schema.I + "." + column.u)) {
                             column.D = true;
@@ -178,13 +178,13 @@ namespace ceo190K {
                     ResolveNavigationTypes(entityType);
                 }
                 if (sortColumns) {
-                    keys = schema.B.I();
-                    while (keys.nM()) {
-                        EdmEntityType entityType = schema.B.E((string)keys.nd());
+                    keys = schema.B.GetKeyCursor();
+                    while (keys.MoveNext()) {
+                        EdmEntityType entityType = schema.B.Get((string)keys.Key());
                         entityType.K.Sort(new EdmProperty());
                         entityType.U.Sort(new EdmNavigationProperty());
                         foreach (EdmNavigationProperty navigation in entityType.U) {
-                            if (AL.fM(navigation.B) || navigation.K != null && navigation.K.V() != 0) {
+                            if (AL.IsNullOrEmpty(navigation.B) || navigation.K != null && navigation.K.V() != 0) {
                                 continue;
                             }
                             foreach (EdmSchema other in metadata.U) {
@@ -199,7 +199,7 @@ namespace ceo190K {
                                     if (navigation.K == null) {
                                         navigation.K = new ODataList<EdmReferentialConstraint>();
                                     }
-                                    navigation.K.Add(other.dhg.E(associationName).Q);
+                                    navigation.K.Add(other.dhg.Get(associationName).Q);
                                     break;
                                 }
                             }
@@ -213,15 +213,15 @@ namespace ceo190K {
                     foreach (EdmSchema other in metadata.U) {
                         EdmEntityType entityType = null;
                         if (other.B.ContainsKey(other.I + "." + entitySet.H)) {
-                            entityType = other.B.E(other.I + "." + entitySet.H);
+                            entityType = other.B.Get(other.I + "." + entitySet.H);
                         } else if (other.B.ContainsKey(entitySet.H)) {
-                            entityType = other.B.E(entitySet.H);
+                            entityType = other.B.Get(entitySet.H);
                         } else if (entitySet.H.StartsWith(other.C + ".")) {
-                            string typeName = StringHelpers.V(entitySet.H, other.C.Length + 1);
+                            string typeName = StringHelpers.Substring(entitySet.H, other.C.Length + 1);
                             if (other.B.Contains(typeName)) {
-                                entityType = other.B.E(typeName);
+                                entityType = other.B.Get(typeName);
                             } else if (other.B.Contains(other.I + "." + typeName)) {
-                                entityType = other.B.E(other.I + "." + typeName);
+                                entityType = other.B.Get(other.I + "." + typeName);
                             }
                         }
                         if (entityType != null) {
@@ -234,7 +234,7 @@ namespace ceo190K {
             lock (capabilityCache) {
                 if (!capabilityCache.ContainsKey(serviceUrl)) {
                     capabilities.n = string.Concat(metadata.I);
-                    capabilityCache.tk(serviceUrl, capabilities);
+                    capabilityCache.Put(serviceUrl, capabilities);
                 }
             }
         }
@@ -244,7 +244,7 @@ namespace ceo190K {
                 if (dga >= 4d) {
                     string type = navigation.R;
                     if (type.StartsWith("Collection(")) {
-                        navigation.R = StringHelpers.V(type, 11, type.Length - 1);
+                        navigation.R = StringHelpers.Substring(type, 11, type.Length - 1);
                         navigation.C = true;
                     }
                 } else {
@@ -252,19 +252,19 @@ namespace ceo190K {
                         if (navigation.B == null || !schema.dhg.ContainsKey(navigation.B)) {
                             continue;
                         }
-                        EdmAssociation association = schema.dhg.E(navigation.B);
+                        EdmAssociation association = schema.dhg.Get(navigation.B);
                         foreach (EdmAssociationEnd end in association.a) {
                             if (!end.y.Equals(navigation.n)) {
                                 continue;
                             }
                             foreach (EdmSchema target in metadata.U) {
                                 if (target.B.ContainsKey(end.E)) {
-                                    navigation.R = target.B.E(end.E).M;
+                                    navigation.R = target.B.Get(end.E).M;
                                     navigation.Q = target.I;
                                     break;
                                 }
                                 if (target.B.ContainsKey(target.I + "." + end.E)) {
-                                    navigation.R = target.B.E(target.I + "." + end.E).M;
+                                    navigation.R = target.B.Get(target.I + "." + end.E).M;
                                     navigation.Q = target.I;
                                     break;
                                 }
@@ -283,8 +283,8 @@ namespace ceo190K {
         }
 
         private string ResolveAlias(string type) {
-            if (!AL.fM(type) && !AL.fM(currentSchema.I) && !AL.fM(currentSchema.C) && type.StartsWith(currentSchema.C + ".")) {
-                type = currentSchema.I + "." + StringHelpers.V(type, currentSchema.C.Length + 1);
+            if (!AL.IsNullOrEmpty(type) && !AL.IsNullOrEmpty(currentSchema.I) && !AL.IsNullOrEmpty(currentSchema.C) && type.StartsWith(currentSchema.C + ".")) {
+                type = currentSchema.I + "." + StringHelpers.Substring(type, currentSchema.C.Length + 1);
             }
             return type;
         }
@@ -326,22 +326,22 @@ namespace ceo190K {
                     return;
                 }
                 currentPath = currentPath + "/" + StripPrefix(qualifiedName);
-                if (AL.tS(currentPath, "/edmx")) {
+                if (AL.EqualsIgnoreCase(currentPath, "/edmx")) {
                     string version = B.B("Version");
-                    if (!AL.fM(version) && version.Equals("4.0")) {
+                    if (!AL.IsNullOrEmpty(version) && version.Equals("4.0")) {
                         dga = 4d;
                         D(8, "Set detected ODataVersion based on $metadata to: " + dga);
                     }
-                } else if (AL.tS(currentPath, "/edmx/dataservices")) {
+                } else if (AL.EqualsIgnoreCase(currentPath, "/edmx/dataservices")) {
                     double dataServiceVersion = -1d;
                     double maxDataServiceVersion = -1d;
                     string versionText = B.B("DataServiceVersion");
                     string maxVersionText = B.B("MaxDataServiceVersion");
-                    if (!AL.fM(versionText)) {
-                        dataServiceVersion = AL.T(versionText, dataServiceVersion, System.Globalization.CultureInfo.InvariantCulture);
+                    if (!AL.IsNullOrEmpty(versionText)) {
+                        dataServiceVersion = AL.ParseDouble(versionText, dataServiceVersion, System.Globalization.CultureInfo.InvariantCulture);
                     }
-                    if (!AL.fM(maxVersionText)) {
-                        maxDataServiceVersion = AL.T(maxVersionText, maxDataServiceVersion, System.Globalization.CultureInfo.InvariantCulture);
+                    if (!AL.IsNullOrEmpty(maxVersionText)) {
+                        maxDataServiceVersion = AL.ParseDouble(maxVersionText, maxDataServiceVersion, System.Globalization.CultureInfo.InvariantCulture);
                     }
                     if (dataServiceVersion > dga) {
                         dga = dataServiceVersion;
@@ -358,21 +358,21 @@ namespace ceo190K {
                     metadata.U.Add(schema);
                 } else if (qualifiedName.Equals("EntityType")) {
                     EdmEntityType entityType = new EdmEntityType();
-                    entityType.T = AL.tH(B.B("Abstract"), false);
+                    entityType.T = AL.ParseBool(B.B("Abstract"), false);
                     entityType.k = B.B("BaseType");
                     entityType.M = B.B("Name");
                     for (int index = 0; index < B.S(); index++) {
-                        entityType.dfs.tk(B.K(index), B.m(index));
+                        entityType.dfs.Put(B.K(index), B.m(index));
                     }
                     entityType.G = currentSchema.I;
                     currentEntityType = entityType;
-                    currentSchema.B.tk(currentSchema.I + "." + entityType.M, entityType);
+                    currentSchema.B.Put(currentSchema.I + "." + entityType.M, entityType);
                 } else if (qualifiedName.Equals("EntitySet")) {
                     EdmEntitySet entitySet = new EdmEntitySet();
                     entitySet.H = B.B("EntityType");
                     entitySet.K = B.B("Name");
                     currentSchema.O.Add(entitySet);
-                    currentSchema.Y.tk(entitySet.H, entitySet);
+                    currentSchema.Y.Put(entitySet.H, entitySet);
                 } else if (qualifiedName.Equals("Singleton")) {
                     EdmEntitySet singleton = new EdmEntitySet();
                     singleton.H = B.B("Type");
@@ -381,15 +381,15 @@ namespace ceo190K {
                     currentSchema.O.Add(singleton);
                 } else if (qualifiedName.Equals("NavigationPropertyBinding")) {
                     EdmEntitySet entitySet = currentSchema.O.j(currentSchema.O.V() - 1);
-                    entitySet.d.tk(B.B("Path"), B.B("Target"));
+                    entitySet.d.Put(B.B("Path"), B.B("Target"));
                 } else if (getFunctions && qualifiedName.Equals("Function") || qualifiedName.Equals("Action")) {
                     EdmFunction function = new EdmFunction();
                     function.N = B.B("Name");
                     function.F = B.B("EntitySetPath");
                     function.W = qualifiedName.Equals("Action");
                     string isBound = B.B("IsBound");
-                    if (!AL.fM(isBound)) {
-                        function.l = AL.tH(isBound, function.s);
+                    if (!AL.IsNullOrEmpty(isBound)) {
+                        function.l = AL.ParseBool(isBound, function.s);
                     }
                     currentSchema.K.Add(function);
                 } else if (currentPath.EndsWith("/EntityContainer/Annotation")) {
@@ -415,26 +415,26 @@ namespace ceo190K {
                         currentSchema.K.Add(function);
                     }
                     function.Q = true;
-                    if (AL.fM(function.b)) {
+                    if (AL.IsNullOrEmpty(function.b)) {
                         function.b = B.B("ReturnType");
                     }
-                    if (AL.fM(function.p)) {
+                    if (AL.IsNullOrEmpty(function.p)) {
                         function.p = B.B("EntitySet");
                     }
-                    if (AL.fM(function.F)) {
+                    if (AL.IsNullOrEmpty(function.F)) {
                         function.F = B.B("EntitySetPath");
                     }
                     string isBindable = B.B("IsBindable");
                     string isComposable = B.B("IsComposable");
                     string isSideEffecting = B.B("IsSideEffecting");
-                    if (!AL.fM(isBindable)) {
-                        function.s = AL.tH(isBindable, function.s);
+                    if (!AL.IsNullOrEmpty(isBindable)) {
+                        function.s = AL.ParseBool(isBindable, function.s);
                     }
-                    if (!AL.fM(isComposable)) {
-                        function.O = AL.tH(isComposable, function.O);
+                    if (!AL.IsNullOrEmpty(isComposable)) {
+                        function.O = AL.ParseBool(isComposable, function.O);
                     }
-                    if (!AL.fM(isSideEffecting)) {
-                        function.W = AL.tH(isSideEffecting, function.W);
+                    if (!AL.IsNullOrEmpty(isSideEffecting)) {
+                        function.W = AL.ParseBool(isSideEffecting, function.W);
                     }
                     function.Y = B.B("HttpMethod");
                 } else if (getFunctions && qualifiedName.Equals("ReturnType") && (currentPath.EndsWith("FunctionImport/ReturnType") || currentPath.EndsWith("ActionImport/ReturnType") || currentPath.EndsWith("Function/ReturnType") || currentPath.EndsWith("Action/ReturnType"))) {
@@ -454,20 +454,20 @@ namespace ceo190K {
                     string precision = B.B("Precision");
                     string scale = B.B("Scale");
                     string srid = B.B("SRID");
-                    if (!AL.fM(maxLength)) {
-                        parameter.y = AL.Mr(maxLength);
+                    if (!AL.IsNullOrEmpty(maxLength)) {
+                        parameter.y = AL.ToInt(maxLength);
                     }
-                    if (!AL.fM(nullable)) {
-                        parameter.dft = AL.tH(nullable, parameter.dft);
+                    if (!AL.IsNullOrEmpty(nullable)) {
+                        parameter.dft = AL.ParseBool(nullable, parameter.dft);
                     }
-                    if (!AL.fM(precision) && AL.QJ(precision)) {
-                        parameter.T = AL.Mr(precision);
+                    if (!AL.IsNullOrEmpty(precision) && AL.IsDigits(precision)) {
+                        parameter.T = AL.ToInt(precision);
                     }
-                    if (!AL.fM(scale) && AL.QJ(scale)) {
-                        parameter.B = AL.Mr(scale);
+                    if (!AL.IsNullOrEmpty(scale) && AL.IsDigits(scale)) {
+                        parameter.B = AL.ToInt(scale);
                     }
-                    if (!AL.fM(srid)) {
-                        parameter.dfu = AL.Mr(srid);
+                    if (!AL.IsNullOrEmpty(srid)) {
+                        parameter.dfu = AL.ToInt(srid);
                     }
                     parameter.r = B.B("Mode");
                     parameter.e = B.B("Name");
@@ -477,9 +477,9 @@ namespace ceo190K {
                     EdmAssociation association = new EdmAssociation();
                     association.n = B.B("Name");
                     currentAssociation = association;
-                    currentSchema.dhg.tk(currentSchema.I + "." + association.n, association);
+                    currentSchema.dhg.Put(currentSchema.I + "." + association.n, association);
                 } else if (currentPath.EndsWith("Association/End")) {
-                    if (currentSchema.dhg.m() > 0) {
+                    if (currentSchema.dhg.Size() > 0) {
                         EdmAssociationEnd end = new EdmAssociationEnd();
                         end.b = B.B("Multiplicity");
                         end.y = B.B("Role");
@@ -495,23 +495,23 @@ namespace ceo190K {
                 } else if (currentPath.EndsWith("Association/ReferentialConstraint/Dependent/PropertyRef")) {
                     currentAssociation.Q.u = B.B("Name");
                 } else if (this.includeEntityTypes) {
-                    if (qualifiedName.Equals("PropertyRef") && AL.tS(currentPath, "/edmx/dataservices/schema/entitytype/key/propertyref")) {
+                    if (qualifiedName.Equals("PropertyRef") && AL.EqualsIgnoreCase(currentPath, "/edmx/dataservices/schema/entitytype/key/propertyref")) {
                         currentEntityType.h.Add(currentSchema.I + "." + B.B("Name"));
-                    } else if (qualifiedName.Equals("Property") && AL.tS(currentPath, "/edmx/dataservices/schema/entitytype/property")) {
+                    } else if (qualifiedName.Equals("Property") && AL.EqualsIgnoreCase(currentPath, "/edmx/dataservices/schema/entitytype/property")) {
                         EdmProperty column = new EdmProperty();
                         column.u = B.B("Name");
                         column.e = ODataLiterals.G(B.B("Type"));
-                        column.T = AL.tH(B.B("Nullable"), true);
+                        column.T = AL.ParseBool(B.B("Nullable"), true);
                         column.w = B.B("MaxLength");
-                        if (!AL.fM(B.B("Scale")) && AL.QJ(B.B("Scale"))) {
-                            column.x = AL.tm(B.B("Scale"), column.x);
+                        if (!AL.IsNullOrEmpty(B.B("Scale")) && AL.IsDigits(B.B("Scale"))) {
+                            column.x = AL.ParseInt(B.B("Scale"), column.x);
                         }
-                        if (!AL.fM(B.B("Precision")) && AL.QJ(B.B("Precision"))) {
-                            column.U = AL.tm(B.B("Precision"), column.U);
+                        if (!AL.IsNullOrEmpty(B.B("Precision")) && AL.IsDigits(B.B("Precision"))) {
+                            column.U = AL.ParseInt(B.B("Precision"), column.U);
                         }
                         for (int index = 0; index < B.S(); index++) {
                             if (propertyAttributes.IndexOf(B.K(index).ToLower()) == -1) {
-                                column.M.tk(B.K(index), B.m(index));
+                                column.M.Put(B.K(index), B.m(index));
                             }
                         }
                         if (currentEntityType.h.Contains(currentSchema.I + "." + column.u)) {
@@ -520,22 +520,22 @@ namespace ceo190K {
                             column.a = false;
                         }
                         currentEntityType.K.Add(column);
-                        currentEntityType.E.tk(column.u, column);
+                        currentEntityType.E.Put(column.u, column);
                         string type = column.e;
                         if (column.e.IndexOf("Collection(") == 0) {
-                            type = StringHelpers.V(type, 11, type.Length - 1);
+                            type = StringHelpers.Substring(type, 11, type.Length - 1);
                             column.e = type;
                             column.P = true;
                         }
                         ResolveComplexType(column, type);
                     } else if (qualifiedName.Equals("Annotation")) {
                         if (getAnnotations) {
-                            bool onProperty = AL.tS(currentPath, "/edmx/dataservices/schema/entitytype/property/annotation");
-                            bool onEntityType = AL.tS(currentPath, "/edmx/dataservices/schema/entitytype/annotation");
+                            bool onProperty = AL.EqualsIgnoreCase(currentPath, "/edmx/dataservices/schema/entitytype/property/annotation");
+                            bool onEntityType = AL.EqualsIgnoreCase(currentPath, "/edmx/dataservices/schema/entitytype/annotation");
                             if (onProperty || onEntityType) {
                                 EdmAnnotation annotation = new EdmAnnotation();
                                 for (int index = 0; index < B.S(); index++) {
-                                    annotation.x.tk(B.K(index), B.m(index));
+                                    annotation.x.Put(B.K(index), B.m(index));
                                 }
                                 if (onProperty) {
                                     EdmProperty column = currentEntityType.K.W();
@@ -555,12 +555,12 @@ namespace ceo190K {
                         EdmNavigationProperty navigation = new EdmNavigationProperty();
                         navigation.P = B.B("Name");
                         if (dga >= 4d) {
-                            if (!AL.fM(B.B("containstarget"))) {
-                                navigation.x = AL.tH(B.B("containstarget"), false);
+                            if (!AL.IsNullOrEmpty(B.B("containstarget"))) {
+                                navigation.x = AL.ParseBool(B.B("containstarget"), false);
                             }
                             navigation.H = B.B("Partner");
                             navigation.R = B.B("Type");
-                            navigation.h = AL.tH(B.B("Nullable"), true);
+                            navigation.h = AL.ParseBool(B.B("Nullable"), true);
                         } else {
                             navigation.n = B.B("ToRole");
                             navigation.v = B.B("FromRole");
@@ -578,7 +578,7 @@ namespace ceo190K {
                             }
                             navigation.K.Add(constraint);
                             if (currentEntityType.E.ContainsKey(constraint.p)) {
-                                currentEntityType.E.E(constraint.p).d = navigation;
+                                currentEntityType.E.Get(constraint.p).d = navigation;
                             }
                         }
                     } else if (qualifiedName.Equals("ComplexType")) {
@@ -587,26 +587,26 @@ namespace ceo190K {
                         complexType.b = B.B("BaseType");
                         complexType.i = currentSchema.I;
                         currentComplexType = complexType;
-                        currentSchema.i.tk(complexType.i + "." + complexType.k, currentComplexType);
+                        currentSchema.i.Put(complexType.i + "." + complexType.k, currentComplexType);
                     } else if (qualifiedName.Equals("EnumType")) {
                         EdmEnumType enumType = new EdmEnumType();
                         enumType.k = B.B("Name");
                         string isFlags = B.B("IsFlags");
                         string underlyingType = B.B("UnderlyingType");
-                        if (!AL.fM(isFlags)) {
-                            enumType.B = AL.tH(isFlags, false);
+                        if (!AL.IsNullOrEmpty(isFlags)) {
+                            enumType.B = AL.ParseBool(isFlags, false);
                         }
-                        if (!AL.fM(underlyingType)) {
+                        if (!AL.IsNullOrEmpty(underlyingType)) {
                             enumType.R = underlyingType;
                         }
                         enumType.i = currentSchema.I;
                         currentComplexType = enumType;
-                        currentSchema.i.tk(enumType.i + "." + enumType.k, currentComplexType);
-                    } else if (qualifiedName.Equals("Property") && AL.tS(currentPath, "/edmx/dataservices/schema/complextype/property")) {
+                        currentSchema.i.Put(enumType.i + "." + enumType.k, currentComplexType);
+                    } else if (qualifiedName.Equals("Property") && AL.EqualsIgnoreCase(currentPath, "/edmx/dataservices/schema/complextype/property")) {
                         EdmProperty column = new EdmProperty();
                         column.u = B.B("Name");
                         column.e = B.B("Type");
-                        column.T = AL.tH(B.B("Nullable"), true);
+                        column.T = AL.ParseBool(B.B("Nullable"), true);
                         column.w = B.B("MaxLength");
                         column.a = false;
                         ResolveComplexType(column, column.e);
@@ -621,28 +621,28 @@ namespace ceo190K {
         public void i(string uri, string localName, string qualifiedName, bool isEmpty) {
             try {
                 qualifiedName = StripPrefix(qualifiedName);
-                if (getAnnotations && qualifiedName.Equals("EnumMember") && !AL.fM(currentText) && AL.tS(currentPath, "/edmx/dataservices/schema/entitytype/property/annotation/enummember")) {
+                if (getAnnotations && qualifiedName.Equals("EnumMember") && !AL.IsNullOrEmpty(currentText) && AL.EqualsIgnoreCase(currentPath, "/edmx/dataservices/schema/entitytype/property/annotation/enummember")) {
                     EdmAnnotation annotation = currentEntityType.K.W().E.W();
                     if (annotation.K == null) {
                         annotation.K = new ODataList<string>();
                     }
                     annotation.K.Add(currentText);
-                } else if (getAnnotations && qualifiedName.Equals("String") && !AL.fM(currentText)) {
-                    if (AL.tS(currentPath, "/edmx/dataservices/schema/entitytype/property/annotation/string")) {
+                } else if (getAnnotations && qualifiedName.Equals("String") && !AL.IsNullOrEmpty(currentText)) {
+                    if (AL.EqualsIgnoreCase(currentPath, "/edmx/dataservices/schema/entitytype/property/annotation/string")) {
                         EdmProperty column = currentEntityType.K.W();
                         if (column.E == null) {
                             column.E = new ODataList<EdmAnnotation>();
                         }
-                        column.E.W().x.tk("String", currentText);
-                    } else if (getAnnotations && AL.tS(currentPath, "/edmx/dataservices/schema/entitytype/annotation/string")) {
+                        column.E.W().x.Put("String", currentText);
+                    } else if (getAnnotations && AL.EqualsIgnoreCase(currentPath, "/edmx/dataservices/schema/entitytype/annotation/string")) {
                         if (currentEntityType.l == null) {
                             currentEntityType.l = new ODataList<EdmAnnotation>();
                         }
-                        currentEntityType.l.W().x.tk("String", currentText);
+                        currentEntityType.l.W().x.Put("String", currentText);
                     }
                 }
                 if (parseError == null) {
-                    currentPath = StringHelpers.V(currentPath, 0, currentPath.LastIndexOf('/'));
+                    currentPath = StringHelpers.Substring(currentPath, 0, currentPath.LastIndexOf('/'));
                 }
                 if (inTransformations) {
                     if (qualifiedName.Equals("PropertyValue")) {
@@ -667,7 +667,7 @@ namespace ceo190K {
                 return;
             }
             if (currentSchema.i.ContainsKey(column.e)) {
-                ApplyComplexType(currentSchema.i.E(column.e), column, currentEntityType);
+                ApplyComplexType(currentSchema.i.Get(column.e), column, currentEntityType);
                 if (column.t is EdmEnumType) {
                     column.e += ".Edm.String";
                 }
@@ -682,13 +682,13 @@ namespace ceo190K {
 
         private void ApplyComplexType(EdmComplexType complexType, EdmProperty column, EdmEntityType entityType) {
             column.t = complexType;
-            if (AL.fM(complexType.b)) {
+            if (AL.IsNullOrEmpty(complexType.b)) {
                 return;
             }
             EdmComplexType baseType = null;
             foreach (EdmSchema schema in metadata.U) {
                 if (schema.i.ContainsKey(complexType.b)) {
-                    baseType = schema.i.E(complexType.b);
+                    baseType = schema.i.Get(complexType.b);
                     break;
                 }
             }
@@ -702,7 +702,7 @@ namespace ceo190K {
             if (colon == -1) {
                 return name;
             }
-            return StringHelpers.V(name, colon + 1);
+            return StringHelpers.Substring(name, colon + 1);
         }
 
         public void gg() {

@@ -10,7 +10,7 @@ namespace ceo190K {
         public void T(OperationContext h) {
             if (ddq == null)
                 ddq = new ODataQueryTranslator();
-            if (AL.fM(X))
+            if (AL.IsNullOrEmpty(X))
                 X = w.nX("url");
             dea = ddd.eP("SupportsFormulas", dea);
             ddq.PF(ddd.eP("UseGMT", false));
@@ -26,19 +26,19 @@ namespace ceo190K {
                 ddx = ddd.eP("UseClientSidePaging", false);
             bool isNavigation = false;
             parser = (SqlParser)h.nn("query");
-            TableInfo table = QueryHelpers.Y(h, parser.GetSelect().GetTableName(), true);
+            TableInfo table = QueryHelpers.FindTable(h, parser.GetSelect().GetTableName(), true);
             String entitySet = null;
-            if (AL.fM(ddt))
+            if (AL.IsNullOrEmpty(ddt))
                 w.yh("entityset", entitySet = table.GetTableName());
             else
                 w.yh("entityset", entitySet = ddt);
-            ColumnInfo[] columns = QueryHelpers.X(h, parser.GetSelect().GetTable().GetCatalog(), parser.GetSelect().GetTable().GetSchema(), parser.GetSelect().GetTableName());
-            if (AL.tS(table.GetExtraInfo("other:TableKind"), "navigation_set") || AL.tS(table.GetExtraInfo("other:TableKind"), "navigation_single")) {
+            ColumnInfo[] columns = QueryHelpers.GetColumns(h, parser.GetSelect().GetTable().GetCatalog(), parser.GetSelect().GetTable().GetSchema(), parser.GetSelect().GetTableName());
+            if (AL.EqualsIgnoreCase(table.GetExtraInfo("other:TableKind"), "navigation_set") || AL.EqualsIgnoreCase(table.GetExtraInfo("other:TableKind"), "navigation_single")) {
                 isNavigation = true;
                 dda = false;
             }
             ddq.N(ddd.GetConnectionProperty("CollectionFilterMode"));
-            ddq.Y(QueryHelpers.J(h, parser.GetSelect().GetTable().GetCatalog(), parser.GetSelect().GetTable().GetSchema(), parser.GetSelect().GetTableName()));
+            ddq.Y(QueryHelpers.GetTableColumns(h, parser.GetSelect().GetTable().GetCatalog(), parser.GetSelect().GetTable().GetSchema(), parser.GetSelect().GetTableName()));
             ddq.j(W() + "");
             ddq.m(ODataDefaults.K(ddd, X));
             ddq.B(ODataDefaults.G(ddd, X));
@@ -46,13 +46,13 @@ namespace ceo190K {
             string kind = "Collection";
             bool parentIsSingle = false;
             if (!isNavigation) {
-                kind = AL.fM(table.GetExtraInfo("other:TableKind")) || "EntitySet".Equals(table.GetExtraInfo("other:TableKind")) ? "EntitySet" : "Singleton";
+                kind = AL.IsNullOrEmpty(table.GetExtraInfo("other:TableKind")) || "EntitySet".Equals(table.GetExtraInfo("other:TableKind")) ? "EntitySet" : "Singleton";
                 w.yh("parentType", kind);
             }
             bool hasUrl = false;
             bool parentFiltered = false;
             w.yh("urltype", "search");
-            if (!AL.fM(h.nU("id")) && dda) {
+            if (!AL.IsNullOrEmpty(h.nU("id")) && dda) {
                 w.yh("url", h.nU("id"));
                 w.yh("urltype", "id");
                 hasUrl = true;
@@ -66,7 +66,7 @@ namespace ceo190K {
                     ddq.PO(table.GetExtraInfo("other:TableKind"));
                     kind = "navigation_set".Equals(table.GetExtraInfo("other:TableKind")) ? "Collection" : "Entity";
                     w.yh("navigationType", kind);
-                    parentIsSingle = AL.tH(table.GetExtraInfo("other:ParentIsSingle"), false);
+                    parentIsSingle = AL.ParseBool(table.GetExtraInfo("other:ParentIsSingle"), false);
                     if (!parentIsSingle)
                         w.yh("parentType", "EntitySet");
                     else
@@ -74,7 +74,7 @@ namespace ceo190K {
                     hasUrl = parentFiltered = ApplyParentFilter(h, w, table, columns, parser.GetSelect());
                     if (!parentFiltered && !parentIsSingle) {
                         String tableHref = table.GetExtraInfo("other:TableHref");
-                        ddq.PY(StringHelpers.V(tableHref, tableHref.LastIndexOf('/') + 1));
+                        ddq.PY(StringHelpers.Substring(tableHref, tableHref.LastIndexOf('/') + 1));
                         SetParentIds(columns, w);
                     }
                 }
@@ -86,7 +86,7 @@ namespace ceo190K {
             // collection or has been filtered, or for a filtered parent that is not a single
             // entity. Any other case clears ordering, top, skip and client paging.
             bool keepQueryOptions = (parentFiltered || isNavigation || !isEntity)
-                && (parentFiltered || !isNavigation || !AL.tH(table.GetExtraInfo("other:ParentIsSingle"), false))
+                && (parentFiltered || !isNavigation || !AL.ParseBool(table.GetExtraInfo("other:ParentIsSingle"), false))
                 && (!parentFiltered || !isEntity);
             if (!keepQueryOptions) {
                 ddu = false;
@@ -100,12 +100,12 @@ namespace ceo190K {
             String countMode = ddq.V();
             // A count-only request turns off select, order, top and skip. idUrl is blanked only
             // when it is non-empty, so a count is never sent to a single-entity URL.
-            if (AL.tS(countMode, "CountOnly")) {
+            if (AL.EqualsIgnoreCase(countMode, "CountOnly")) {
                 base.q = false;
                 ddu = false;
                 l = false;
                 U = false;
-                if (!AL.fM(idUrl))
+                if (!AL.IsNullOrEmpty(idUrl))
                     idUrl = "";
             }
             INextPageSink pageProvider = (INextPageSink)h.nn("pageprovider");
@@ -118,7 +118,7 @@ namespace ceo190K {
             String apply = ddq.N();
             // The key URL is used only for a plain search with no aggregation, no preset url in
             // ddr, filtering still on and a non-empty idUrl from the key lookup.
-            bool useIdUrl = AL.fM(apply) && s && !AL.fM(idUrl) && AL.fM(ddr) && "search".Equals(w.nX("urltype"));
+            bool useIdUrl = AL.IsNullOrEmpty(apply) && s && !AL.IsNullOrEmpty(idUrl) && AL.IsNullOrEmpty(ddr) && "search".Equals(w.nX("urltype"));
             if (ddx && !useIdUrl) {
                 pageSize = ddd.G("PageSize", 1000);
                 deb = 0;
@@ -127,7 +127,7 @@ namespace ceo190K {
                     // Without a next-row token the provider is only set up for its first call
                     // (size and a starting token) and the method returns before any URL or query
                     // option is built.
-                    if (AL.fM(h.nU("rows@next"))) {
+                    if (AL.IsNullOrEmpty(h.nU("rows@next"))) {
                         ((OffsetPageProvider)pageProvider).Q(false);
                         ((OffsetPageProvider)pageProvider).r(pageSize);
                         ((OffsetPageProvider)pageProvider).UM("foo");
@@ -142,15 +142,15 @@ namespace ceo190K {
                     }
                 }
             }
-            if (!AL.fM(h.nU("directurl"))) {
+            if (!AL.IsNullOrEmpty(h.nU("directurl"))) {
                 w.yh("directurl", h.nU("directurl"));
                 w.yh("url", h.nU("directurl"));
                 w.yh("urltype", "direct");
-                if (!AL.fM(h.nU("urltype")))
+                if (!AL.IsNullOrEmpty(h.nU("urltype")))
                     w.yh("urltype", h.nU("urltype"));
                 hasUrl = true;
             }
-            if (!AL.fM(h.nU("rows@next")) && !(pageProvider is OffsetPageProvider)) {
+            if (!AL.IsNullOrEmpty(h.nU("rows@next")) && !(pageProvider is OffsetPageProvider)) {
                 String nextRows = h.nU("rows@next");
                 pageIndex = 0;
                 if (limit > 0)
@@ -159,11 +159,11 @@ namespace ceo190K {
                 // start with rabbithole= or cdataoffset= keep their pipes, because there the pipe
                 // separates parts of the token itself.
                 if (!nextRows.StartsWith("rabbithole=") && !nextRows.StartsWith("cdataoffset=") && nextRows.IndexOf("|") > -1) {
-                    pageIndex = AL.Mr(StringHelpers.V(nextRows, 0, nextRows.IndexOf("|")));
-                    nextRows = StringHelpers.V(nextRows, nextRows.IndexOf("|") + 1);
+                    pageIndex = AL.ToInt(StringHelpers.Substring(nextRows, 0, nextRows.IndexOf("|")));
+                    nextRows = StringHelpers.Substring(nextRows, nextRows.IndexOf("|") + 1);
                 }
                 if (nextRows.IndexOf("cdataoffset=") > -1)
-                    deb = AL.tm(StringHelpers.V(nextRows, 12), 0);
+                    deb = AL.ParseInt(StringHelpers.Substring(nextRows, 12), 0);
                 else {
                     SetDirectUrl(nextRows);
                     hasUrl = true;
@@ -179,12 +179,12 @@ namespace ceo190K {
                 foreach (ColumnInfo column in columns) {
                     String columnName = ODataRequestBuilder.m(column);
                     if (column.GetIsKey() && !columnName.Equals("EvdeFen.Id")) {
-                        if (keyNames.T() > 0) {
-                            keyNames.lq(",");
-                            keyTypes.lq(",");
+                        if (keyNames.Length() > 0) {
+                            keyNames.Append(",");
+                            keyTypes.Append(",");
                         }
-                        keyNames.lq(columnName);
-                        keyTypes.lq(ODataRequestBuilder.Q(column.GetDataType()));
+                        keyNames.Append(columnName);
+                        keyTypes.Append(ODataRequestBuilder.Q(column.GetDataType()));
                         keyColumns.Add(column);
                     }
                 }
@@ -192,7 +192,7 @@ namespace ceo190K {
                 w.yh("keynames", keyNames.ToString());
                 w.yh("keytypes", keyTypes.ToString());
             }
-            if (AL.fM(w.nX("directurl"))) {
+            if (AL.IsNullOrEmpty(w.nX("directurl"))) {
                 String select = ddq.D();
                 if (limit > 0) {
                     if (U) {
@@ -216,8 +216,8 @@ namespace ceo190K {
                 // Key columns are appended to an explicit select list so that each row can still
                 // be identified. The check is a substring match, so a key whose name is contained
                 // in another selected name is not added again.
-                if (!AL.fM(select) && select.IndexOf('*') == -1) {
-                    ICursor<ColumnInfo> keys = keyColumns.C();
+                if (!AL.IsNullOrEmpty(select) && select.IndexOf('*') == -1) {
+                    ICursor<ColumnInfo> keys = keyColumns.GetCursor();
                     try {
                         while (keys.MoveNext()) {
                             ColumnInfo keyColumn = keys.Current;
@@ -233,7 +233,7 @@ namespace ceo190K {
                 }
                 // With $apply, select and filter are cleared because the aggregation defines the
                 // shape. The orderby below is still sent.
-                if (!AL.fM(apply)) {
+                if (!AL.IsNullOrEmpty(apply)) {
                     base.q = false;
                     s = false;
                 }
@@ -252,14 +252,14 @@ namespace ceo190K {
                 w.yh("select", (base.q ? select : ""));
                 w.yh("filter", (s ? ddq.Q() : ""));
                 w.yh("apply", apply);
-                w.yh("orderby", ((ddu || !AL.fM(apply)) ? ddq.m() : ""));
+                w.yh("orderby", ((ddu || !AL.IsNullOrEmpty(apply)) ? ddq.m() : ""));
                 if (countMode.Equals("CountOnly"))
                     ddx = false;
                 w.yh("count", countMode);
             }
-            if (!AL.fM(h.nU("QueryOptions")))
+            if (!AL.IsNullOrEmpty(h.nU("QueryOptions")))
                 w.yh("customqueryoptions", h.nU("QueryOptions"));
-            if (!hasUrl && !AL.fM(v)) {
+            if (!hasUrl && !AL.IsNullOrEmpty(v)) {
                 w.yh("tablehref", v);
                 w.yh("url", ddr);
                 w.yh("urltype", dds);
@@ -268,8 +268,8 @@ namespace ceo190K {
                 if (!isNavigation) {
                     w.yh("kind", table.GetExtraInfo("other:TableKind"));
                 } else {
-                    if (AL.fM(w.nX("apply"))) {
-                        w.yh("kind", AL.tS(table.GetExtraInfo("other:TableKind"), "navigation_set") ? "EntitySet" : "Singleton");
+                    if (AL.IsNullOrEmpty(w.nX("apply"))) {
+                        w.yh("kind", AL.EqualsIgnoreCase(table.GetExtraInfo("other:TableKind"), "navigation_set") ? "EntitySet" : "Singleton");
                         if (!parentIsSingle) {
                             if (!parentFiltered) {
                                 w.yh("expand", ddq.I());
@@ -277,22 +277,22 @@ namespace ceo190K {
                                 // no URL yet or the URL already uses $expand. The parent href, the
                                 // text before the last '/', becomes the table href.
                                 if (!hasUrl || w.nX("url").Contains("$expand=")) {
-                                    ddy = StringHelpers.V(tableHref, tableHref.LastIndexOf('/') + 1);
+                                    ddy = StringHelpers.Substring(tableHref, tableHref.LastIndexOf('/') + 1);
                                     w.yh("pushonnavigation", ddy);
                                 }
                             } else
                                 w.yh("parentType", "navigation_set".Equals(table.GetExtraInfo("other:TableKind")) ? "EntitySet" : "Singleton");
-                            tableHref = StringHelpers.V(tableHref, 0, tableHref.LastIndexOf('/'));
+                            tableHref = StringHelpers.Substring(tableHref, 0, tableHref.LastIndexOf('/'));
                         }
-                    } else if (!AL.fM(tableHref)) {
-                        ddy = StringHelpers.V(tableHref, tableHref.LastIndexOf('/') + 1);
-                        tableHref = StringHelpers.V(tableHref, 0, tableHref.LastIndexOf("/"));
+                    } else if (!AL.IsNullOrEmpty(tableHref)) {
+                        ddy = StringHelpers.Substring(tableHref, tableHref.LastIndexOf('/') + 1);
+                        tableHref = StringHelpers.Substring(tableHref, 0, tableHref.LastIndexOf("/"));
                     }
                 }
-                if (AL.fM(tableHref)) {
+                if (AL.IsNullOrEmpty(tableHref)) {
                     tableHref = h.nU("tablehref");
-                    if (AL.fM(tableHref))
-                        tableHref = X + AL.ff(parser.GetSelect().GetTableName());
+                    if (AL.IsNullOrEmpty(tableHref))
+                        tableHref = X + AL.EscapeUrl(parser.GetSelect().GetTableName());
                 }
                 if (!parentFiltered) {
                     if (w.nX("urltype").Equals("search")) {
@@ -304,7 +304,7 @@ namespace ceo190K {
                 }
             }
             m(table);
-            if (!AL.fM(Q))
+            if (!AL.IsNullOrEmpty(Q))
                 w.yh("parenttype", Q);
             S(w);
             T(w, table);
@@ -319,7 +319,7 @@ namespace ceo190K {
             // "pageSize|cdataoffset=deb+pageSize", for example "1000|cdataoffset=2000" when deb is
             // 1000.
             if (keepPaging) {
-                if (!AL.fM(nextPage) && !nextPage.StartsWith("http")) {
+                if (!AL.IsNullOrEmpty(nextPage) && !nextPage.StartsWith("http")) {
                     if (nextPage.StartsWith("rabbithole=")) {
                         nextPage = ResolveRabbitHole(X, nextPage);
                     } else if (nextPage.Equals("cdataoffset")) {
@@ -329,15 +329,15 @@ namespace ceo190K {
                     }
                 }
                 if (pageProvider is OffsetPageProvider) {
-                    if (!AL.fM(nextPage) && nextPage.StartsWith("rabbithole="))
+                    if (!AL.IsNullOrEmpty(nextPage) && nextPage.StartsWith("rabbithole="))
                         FollowRabbitHole();
                     ((OffsetPageProvider)pageProvider).UM("cdataoffset=" + (nextOffset++));
                 } else
                     ((NextLinkPageProvider)pageProvider).UM(nextPage);
             } else {
-                if (!AL.fM(currentPage) && usesPageProvider) {
+                if (!AL.IsNullOrEmpty(currentPage) && usesPageProvider) {
                     if (pageProvider is OffsetPageProvider) {
-                        if (!AL.fM(nextPage) && nextPage.StartsWith("rabbithole="))
+                        if (!AL.IsNullOrEmpty(nextPage) && nextPage.StartsWith("rabbithole="))
                             FollowRabbitHole();
                         ((OffsetPageProvider)pageProvider).UM(currentPage);
                     } else
@@ -353,12 +353,12 @@ namespace ceo190K {
         /// empty the stored link becomes the next page.
         /// </summary>
         private void FollowRabbitHole() {
-            if (!AL.fM(nextPage)) {
+            if (!AL.IsNullOrEmpty(nextPage)) {
                 String url = SetDirectUrl(nextPage);
                 nextPage = "";
-                if (!AL.fM(rabbitHole) && !url.Contains("$expand")) {
+                if (!AL.IsNullOrEmpty(rabbitHole) && !url.Contains("$expand")) {
                     dcy.ci(new ODataGetOperation(), w, this);
-                    if (AL.fM(nextPage))
+                    if (AL.IsNullOrEmpty(nextPage))
                         nextPage = rabbitHole;
                 }
             }
@@ -371,11 +371,11 @@ namespace ceo190K {
         private String SetDirectUrl(String url) {
             if (url.StartsWith("rabbithole=")) {
                 if (url.IndexOf("|") > -1) {
-                    url = StringHelpers.V(url, 11);
-                    rabbitHole = "rabbithole=" + StringHelpers.V(url, url.IndexOf('|') + 1);
-                    url = StringHelpers.V(url, 0, url.IndexOf('|'));
+                    url = StringHelpers.Substring(url, 11);
+                    rabbitHole = "rabbithole=" + StringHelpers.Substring(url, url.IndexOf('|') + 1);
+                    url = StringHelpers.Substring(url, 0, url.IndexOf('|'));
                 } else
-                    url = StringHelpers.V(url, 11);
+                    url = StringHelpers.Substring(url, 11);
             }
             if (!url.Contains("$expand=")) {
                 w.nP("pushonnavigation");
@@ -395,17 +395,17 @@ namespace ceo190K {
             int index = parameters.ns("elementmap:path");
             foreach (ColumnInfo column in columns) {
                 if (isNavigation && column.GetIsKey()) {
-                    if (!AL.fM(column.GetExtraInfo("other:internalcolumnname")) && !AL.fM(column.GetExtraInfo("other:parententityset"))) {
+                    if (!AL.IsNullOrEmpty(column.GetExtraInfo("other:internalcolumnname")) && !AL.IsNullOrEmpty(column.GetExtraInfo("other:parententityset"))) {
                         parameters.ch("elementmap:path", column.GetExtraInfo("other:internalcolumnname"), index);
                         parameters.ch("elementmap:name", column.GetColumnName(), index);
                         index++;
                     }
                 } else {
-                    if (AL.tH(column.GetExtraInfo("other:iscollection"), false)) {
+                    if (AL.ParseBool(column.GetExtraInfo("other:iscollection"), false)) {
                         String name = column.GetColumnName();
-                        if (!AL.fM(column.GetExtraInfo("other:internalcolumnname")))
+                        if (!AL.IsNullOrEmpty(column.GetExtraInfo("other:internalcolumnname")))
                             name = column.GetExtraInfo("other:internalcolumnname");
-                        collections.lq((collections.T() > 0 ? "," : "") + name);
+                        collections.Append((collections.Length() > 0 ? "," : "") + name);
                     }
                 }
                 // Column names containing brackets are recorded with their lowercase form, to be
@@ -425,23 +425,23 @@ namespace ceo190K {
         private bool ApplyParentFilter(OperationContext query, OperationItem parameters, TableInfo table, ColumnInfo[] columns, SqlQueryStatement statement) {
             TypedHashtable<String, ODataColumn> filters = new TypedHashtable<String, ODataColumn>();
             String tableHref = table.GetExtraInfo("other:TableHref");
-            String entitySet = StringHelpers.V(tableHref, tableHref.LastIndexOf('/') + 1);
+            String entitySet = StringHelpers.Substring(tableHref, tableHref.LastIndexOf('/') + 1);
             String parentName = null;
-            bool noParentName = AL.fM(table.GetExtraInfo("other:TableParentName"));
+            bool noParentName = AL.IsNullOrEmpty(table.GetExtraInfo("other:TableParentName"));
             if (!noParentName)
                 parentName = table.GetExtraInfo("other:TableParentName");
             else {
                 // Without an explicit parent name, the segment before the last one of the href is
                 // used. For example, "a/Orders/Lines" gives "Orders".
-                parentName = StringHelpers.V(tableHref, 0, tableHref.LastIndexOf('/'));
-                parentName = StringHelpers.V(parentName, parentName.LastIndexOf('/') + 1);
+                parentName = StringHelpers.Substring(tableHref, 0, tableHref.LastIndexOf('/'));
+                parentName = StringHelpers.Substring(parentName, parentName.LastIndexOf('/') + 1);
             }
-            bool resolved = ODataRequestBuilder.N(columns, ddd, filters, statement, AL.tH(table.GetExtraInfo("other:ParentIsSingle"), false));
+            bool resolved = ODataRequestBuilder.N(columns, ddd, filters, statement, AL.ParseBool(table.GetExtraInfo("other:ParentIsSingle"), false));
             if (!resolved) {
                 bool useIdUrl = dda;
                 dda = false;
-                String url = base.l(filters, QueryHelpers.Y(query, parentName, false), W(), false, query.qa(), "");
-                if (!AL.fM(url)) {
+                String url = base.l(filters, QueryHelpers.FindTable(query, parentName, false), W(), false, query.qa(), "");
+                if (!AL.IsNullOrEmpty(url)) {
                     CollectParentKeys(columns, this.j, query.qa());
                     dda = useIdUrl;
                     w.yh("url", url);
@@ -467,27 +467,27 @@ namespace ceo190K {
             foreach (ColumnInfo column in columns) {
                 if (column.GetIsKey() && ODataRequestBuilder.x(column)) {
                     String value = parameters.nX(column.GetColumnName());
-                    if (!AL.fM(value))
-                        values.tk(column.GetColumnName(), value);
+                    if (!AL.IsNullOrEmpty(value))
+                        values.Put(column.GetColumnName(), value);
                 }
             }
         }
         private static void CollectReflectValues(ColumnInfo[] columns, String property, OperationContext query, SqlConditionNode criteria, TypedHashtable<String, String> values) {
             foreach (ColumnInfo column in columns) {
-                if (!AL.fM(column.GetExtraInfo(property)) && AL.tH(column.GetExtraInfo(property), false)) {
+                if (!AL.IsNullOrEmpty(column.GetExtraInfo(property)) && AL.ParseBool(column.GetExtraInfo(property), false)) {
                     if (query.nU(column.GetColumnName()) != null)
-                        values.tk(column.GetColumnName(), query.nU(column.GetColumnName()));
+                        values.Put(column.GetColumnName(), query.nU(column.GetColumnName()));
                     else if (criteria != null) {
-                        String value = QueryHelpers.Tv(criteria, column.GetColumnName());
-                        if (!AL.fM(value))
-                            values.tk(column.GetColumnName(), value);
+                        String value = QueryHelpers.ColumnValue(criteria, column.GetColumnName());
+                        if (!AL.IsNullOrEmpty(value))
+                            values.Put(column.GetColumnName(), value);
                     }
                 }
             }
         }
         protected internal virtual void m(TableInfo h) {
-            if (!AL.fM(ddg)) {
-                TableColumns columns = QueryHelpers.J(dcy, h.GetCatalogName(), h.GetSchemaName(), h.GetTableName());
+            if (!AL.IsNullOrEmpty(ddg)) {
+                TableColumns columns = QueryHelpers.GetTableColumns(dcy, h.GetCatalogName(), h.GetSchemaName(), h.GetTableName());
                 for (int index = 0; index < columns.B(); index++) {
                     ColumnInfo column = columns.N(index);
                     if (column.GetDataType() == 6 && "Edm.DateTime".Equals(column.GetExtraInfo("other:internaldatatype")))
@@ -513,36 +513,36 @@ namespace ceo190K {
             if (isFirstPage && parser != null && result.ne()) {
                 OrderedNameMap values = (OrderedNameMap)result.nc();
                 if (values.ContainsKey("odata:count") && !values.ContainsKey("count"))
-                    values.j("count", values.p("odata:count"));
-                QueryHelpers.TG(result, parser.GetStatement().GetColumns());
+                    values.Put("count", values.Get("odata:count"));
+                QueryHelpers.ApplyAggregateAliases(result, parser.GetStatement().GetColumns());
             }
             pageIndex++;
             currentPage = nextPage;
-            if (isFirstPage && !AL.fM(result.nX("meta:keeppaging"))) {
+            if (isFirstPage && !AL.IsNullOrEmpty(result.nX("meta:keeppaging"))) {
                 keepPaging = true;
                 nextPage = result.nX("meta:keeppaging");
             } else {
                 // A new next link is taken only when none is pending or a rabbithole is queued. A
                 // page link and a queued rabbithole are combined as "rabbithole=link|rest".
-                if ((AL.fM(nextPage) || !AL.fM(rabbitHole)) && result.ne()) {
+                if ((AL.IsNullOrEmpty(nextPage) || !AL.IsNullOrEmpty(rabbitHole)) && result.ne()) {
                     ObjectList rows = (ObjectList)result.nt();
                     if (ddw)
                         nextPage = ODataRequestBuilder.L(result, w);
                     else {
                         if (result.nc().ContainsKey("meta:nextpage")) {
                             String link = result.nX("meta:nextpage");
-                            if (!AL.fM(rabbitHole) && !AL.fM(link))
-                                nextPage = "rabbithole=" + (link.StartsWith("rabbithole=") ? StringHelpers.V(link, 11) : link) + "|" + StringHelpers.V(rabbitHole, 11);
-                            else if (!AL.fM(link))
+                            if (!AL.IsNullOrEmpty(rabbitHole) && !AL.IsNullOrEmpty(link))
+                                nextPage = "rabbithole=" + (link.StartsWith("rabbithole=") ? StringHelpers.Substring(link, 11) : link) + "|" + StringHelpers.Substring(rabbitHole, 11);
+                            else if (!AL.IsNullOrEmpty(link))
                                 nextPage = link;
-                            else if (!AL.fM(rabbitHole))
+                            else if (!AL.IsNullOrEmpty(rabbitHole))
                                 nextPage = rabbitHole;
                         } else {
-                            if (!AL.fM(rabbitHole))
+                            if (!AL.IsNullOrEmpty(rabbitHole))
                                 nextPage = rabbitHole;
                         }
                     }
-                    if (!AL.fM(nextPage) && !nextPage.StartsWith("http")) {
+                    if (!AL.IsNullOrEmpty(nextPage) && !nextPage.StartsWith("http")) {
                         if (nextPage.StartsWith("rabbithole=")) {
                             nextPage = ResolveRabbitHole(X, nextPage);
                         } else {
@@ -564,30 +564,30 @@ namespace ceo190K {
         /// rabbithole= prefix is removed again so that a plain URL is returned.
         /// </summary>
         private String ResolveRabbitHole(string baseUrl, string link) {
-            String[] parts = AL.OE(link, true, '|');
+            String[] parts = AL.Split(link, true, '|');
             parts[0] = parts[0].Substring(11);
             TextBuilder result = new TextBuilder();
             foreach (String part in parts) {
-                result.lq(result.T() > 0 ? "|" : "rabbithole=").lq(ResolveUrl(baseUrl, part));
+                result.Append(result.Length() > 0 ? "|" : "rabbithole=").Append(ResolveUrl(baseUrl, part));
             }
-            if (result.D("|") == -1)
-                result.B(0, 11, "");
+            if (result.IndexOf("|") == -1)
+                result.Replace(0, 11, "");
             return result.ToString();
         }
         private static String ResolveUrl(String baseUrl, String link) {
             if (!(link.ToLower().StartsWith("http")) && baseUrl != null) {
                 if (link.IndexOf('/') == 0)
-                    link = StringHelpers.V(link, 1);
+                    link = StringHelpers.Substring(link, 1);
                 String url = (baseUrl.EndsWith("/") ? baseUrl : baseUrl + "/") + link;
                 String basePath = null;
                 if (baseUrl.StartsWith("https"))
-                    basePath = StringHelpers.V(baseUrl, 8);
+                    basePath = StringHelpers.Substring(baseUrl, 8);
                 else
-                    basePath = StringHelpers.V(baseUrl, 7);
+                    basePath = StringHelpers.Substring(baseUrl, 7);
                 if (basePath.IndexOf('/') > -1 && basePath.IndexOf('/') < basePath.Length - 1) {
-                    basePath = StringHelpers.V(basePath, basePath.IndexOf('/') + 1);
+                    basePath = StringHelpers.Substring(basePath, basePath.IndexOf('/') + 1);
                     if (link.StartsWith(basePath))
-                        url = (baseUrl.EndsWith("/") ? baseUrl : baseUrl + "/") + StringHelpers.V(link, basePath.Length);
+                        url = (baseUrl.EndsWith("/") ? baseUrl : baseUrl + "/") + StringHelpers.Substring(link, basePath.Length);
                 }
                 return url;
             } else {

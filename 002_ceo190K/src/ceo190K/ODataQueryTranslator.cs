@@ -16,7 +16,7 @@ namespace ceo190K
             {
                 this.BuildAggregates(statement.GetColumns());
             }
-            else if (AL.fM(this.selectClause))
+            else if (AL.IsNullOrEmpty(this.selectClause))
             {
                 DetectCountMode(statement);
                 string select = this.PE(statement);
@@ -95,7 +95,7 @@ namespace ceo190K
 
         public void j(string value)
         {
-            this.odataVersion = AL.C(value, this.odataVersion);
+            this.odataVersion = AL.ParseDouble(value, this.odataVersion);
         }
 
         public void Y(TableColumns value)
@@ -133,7 +133,7 @@ namespace ceo190K
         /// </summary>
         public void N(string value)
         {
-            if (!AL.fM(value))
+            if (!AL.IsNullOrEmpty(value))
             {
                 this.lambdaOperator = value;
             }
@@ -216,7 +216,7 @@ namespace ceo190K
         public string N()
         {
             string apply = null;
-            if (AL.fM(this.applyParts.Compute) && AL.fM(this.applyParts.Aggregate) && AL.fM(this.applyParts.GroupBy) && AL.fM(this.applyParts.Having))
+            if (AL.IsNullOrEmpty(this.applyParts.Compute) && AL.IsNullOrEmpty(this.applyParts.Aggregate) && AL.IsNullOrEmpty(this.applyParts.GroupBy) && AL.IsNullOrEmpty(this.applyParts.Having))
             {
                 apply = null;
             }
@@ -224,31 +224,31 @@ namespace ceo190K
             {
                 TextBuilder builder = new TextBuilder();
                 AppendTransformation(builder, "compute", this.applyParts.Compute);
-                if (!AL.fM(this.applyParts.Filter))
+                if (!AL.IsNullOrEmpty(this.applyParts.Filter))
                 {
-                    AppendTransformation(builder, "filter", AL.ff(this.applyParts.Filter));
+                    AppendTransformation(builder, "filter", AL.EscapeUrl(this.applyParts.Filter));
                 }
 
                 // When both are present, the aggregate goes inside groupby, so the totals are
                 // computed per group.
                 if (this.applyParts.GroupBy != null && this.applyParts.Aggregate != null)
                 {
-                    AppendTransformation(builder, "groupby", this.applyParts.GroupBy + ",aggregate(" + AL.ff(this.applyParts.Aggregate) + ")");
+                    AppendTransformation(builder, "groupby", this.applyParts.GroupBy + ",aggregate(" + AL.EscapeUrl(this.applyParts.Aggregate) + ")");
                 }
                 else
                 {
                     AppendTransformation(builder, "groupby", this.applyParts.GroupBy);
                     if (this.applyParts.Aggregate != null)
                     {
-                        AppendTransformation(builder, "aggregate", AL.ff(this.applyParts.Aggregate));
+                        AppendTransformation(builder, "aggregate", AL.EscapeUrl(this.applyParts.Aggregate));
                     }
                 }
 
                 // The HAVING filter comes after the aggregation, so it can refer to aggregate
                 // aliases.
-                if (!AL.fM(this.applyParts.Having))
+                if (!AL.IsNullOrEmpty(this.applyParts.Having))
                 {
-                    AppendTransformation(builder, "filter", AL.ff(this.applyParts.Having));
+                    AppendTransformation(builder, "filter", AL.EscapeUrl(this.applyParts.Having));
                 }
 
                 apply = builder.ToString();
@@ -267,7 +267,7 @@ namespace ceo190K
             bool hasOther = false;
             foreach (SqlColumn column in statement.GetColumns())
             {
-                if (column is SqlFormulaColumn && AL.tS(column.GetColumnName(), "count"))
+                if (column is SqlFormulaColumn && AL.EqualsIgnoreCase(column.GetColumnName(), "count"))
                 {
                     hasCount = true;
                 }
@@ -329,7 +329,7 @@ namespace ceo190K
             {
                 if (column is SqlWildcardColumn)
                 {
-                    select.E(0);
+                    select.SetLength(0);
                     hasWildcard = true;
                     break;
                 }
@@ -344,27 +344,27 @@ namespace ceo190K
                     // compute entries. For example, "length(Name) as L".
                     if (this.dfc && Y((SqlFormulaColumn)column, this.aggregateFunctions))
                     {
-                        compute.lq(compute.T() > 0 ? ", " : "").lq(this.FormatFunction((SqlFormulaColumn)column)).lq(" as ").lq(column.GetAlias());
+                        compute.Append(compute.Length() > 0 ? ", " : "").Append(this.FormatFunction((SqlFormulaColumn)column)).Append(" as ").Append(column.GetAlias());
                     }
                 }
             }
 
-            if (compute.T() > 0)
+            if (compute.Length() > 0)
             {
                 this.applyParts.Compute = compute.ToString();
             }
 
             // A wildcard stops the scan and clears the select text that was built so far.
-            if (!this.d.Equals("ExpandAll") && unselected.f() == 0)
+            if (!this.d.Equals("ExpandAll") && unselected.Size() == 0)
             {
-                select.E(0);
+                select.SetLength(0);
                 if (this.d.Equals("UseStar"))
                 {
-                    select.lq("*");
+                    select.Append("*");
                 }
                 else
                 {
-                    this.dev.m.E(0);
+                    this.dev.m.SetLength(0);
                 }
             }
             else if (hasWildcard && this.d.Equals("ExpandAll"))
@@ -377,7 +377,7 @@ namespace ceo190K
                     if (!jQ(column.GetColumnName()) && !unselected.Contains(columnName))
                     {
                         unselected.Add(columnName);
-                        columnName = columnName.IndexOf('.') > 0 ? StringHelpers.V(columnName, 0, columnName.IndexOf('.')) : columnName;
+                        columnName = columnName.IndexOf('.') > 0 ? StringHelpers.Substring(columnName, 0, columnName.IndexOf('.')) : columnName;
                         this.eq(column, columnName, select, selected);
                     }
                 }
@@ -399,8 +399,8 @@ namespace ceo190K
             }
 
             ColumnInfo info = this.C.r(column.GetColumnName());
-            bool isPseudo = AL.tH(info.GetExtraInfo("IsPseudoColumn"), false);
-            bool isNavigation = AL.tH(info.GetExtraInfo("other:isnavigation"), false);
+            bool isPseudo = AL.ParseBool(info.GetExtraInfo("IsPseudoColumn"), false);
+            bool isNavigation = AL.ParseBool(info.GetExtraInfo("other:isnavigation"), false);
             if (!isPseudo && !isNavigation && (table == null || table.GetName().Equals(statement.GetTableName())))
             {
                 string columnName = mm(column.GetColumnName(), this.C);
@@ -413,7 +413,7 @@ namespace ceo190K
 
                     // Only the top-level property is selected. For example, "Address.City" selects
                     // "Address".
-                    columnName = columnName.IndexOf('.') > 0 ? StringHelpers.V(columnName, 0, columnName.IndexOf('.')) : columnName;
+                    columnName = columnName.IndexOf('.') > 0 ? StringHelpers.Substring(columnName, 0, columnName.IndexOf('.')) : columnName;
                     this.eq(info, columnName, select, selected);
                 }
             }
@@ -430,7 +430,7 @@ namespace ceo190K
             TextBuilder compute = new TextBuilder();
             foreach (SqlColumn column in columns)
             {
-                aggregate.E(0);
+                aggregate.SetLength(0);
                 if (column is SqlGeneralColumn)
                 {
                     continue;
@@ -441,21 +441,21 @@ namespace ceo190K
                 }
                 else if (column is SqlFormulaColumn && this.dfc && Y((SqlFormulaColumn)column, this.aggregateFunctions))
                 {
-                    compute.lq(compute.T() > 0 ? ", " : "").lq(this.FormatFunction((SqlFormulaColumn)column)).lq(" as ").lq(column.GetAlias());
+                    compute.Append(compute.Length() > 0 ? ", " : "").Append(this.FormatFunction((SqlFormulaColumn)column)).Append(" as ").Append(column.GetAlias());
                 }
 
-                if (aggregate.T() > 0)
+                if (aggregate.Length() > 0)
                 {
-                    aggregates.lq(aggregates.T() > 0 ? "," : "").lq(aggregate);
+                    aggregates.Append(aggregates.Length() > 0 ? "," : "").Append(aggregate);
                 }
             }
 
-            if (aggregates.T() > 0)
+            if (aggregates.Length() > 0)
             {
                 this.applyParts.Aggregate = aggregates.ToString();
             }
 
-            if (compute.T() > 0)
+            if (compute.Length() > 0)
             {
                 this.applyParts.Compute = compute.ToString();
             }
@@ -473,11 +473,11 @@ namespace ceo190K
             {
                 if (aggregateName.Equals("$count"))
                 {
-                    aggregate.lq("$count as " + column.GetAlias());
+                    aggregate.Append("$count as " + column.GetAlias());
                 }
                 else
                 {
-                    aggregate.lq(" with " + aggregateName + " as " + column.GetAlias());
+                    aggregate.Append(" with " + aggregateName + " as " + column.GetAlias());
                     if (!aggregateName.Equals("$count"))
                     {
                         foreach (SqlExpression parameter in column.GetParameters())
@@ -500,7 +500,7 @@ namespace ceo190K
             }
             else
             {
-                aggregate.yM(0, FormatFunction(column));
+                aggregate.Insert(0, FormatFunction(column));
             }
         }
 
@@ -510,9 +510,9 @@ namespace ceo190K
         private void InsertAggregateColumn(SqlGeneralColumn column, TextBuilder aggregate)
         {
             string path = GetColumnPath(column, this.C, this.i);
-            if (aggregate.T() > 0)
+            if (aggregate.Length() > 0)
             {
-                aggregate.yM(0, path);
+                aggregate.Insert(0, path);
             }
         }
 
@@ -545,11 +545,11 @@ namespace ceo190K
         public static bool m(SqlFormulaColumn formula, string[] functions)
         {
             bool isAggregate = IsInList(GetAggregateName(formula, null), functions);
-            if (!isAggregate && AL.tS("count", formula.GetColumnName()) && formula.GetParameters().Size() == 1 && (formula.GetParameters().Get(0) is SqlFormulaColumn) && AL.tS("distinct", ((SqlFormulaColumn)formula.GetParameters().Get(0)).GetColumnName()))
+            if (!isAggregate && AL.EqualsIgnoreCase("count", formula.GetColumnName()) && formula.GetParameters().Size() == 1 && (formula.GetParameters().Get(0) is SqlFormulaColumn) && AL.EqualsIgnoreCase("distinct", ((SqlFormulaColumn)formula.GetParameters().Get(0)).GetColumnName()))
             {
                 foreach (string function in functions)
                 {
-                    if (AL.tS(function, "countdistinct"))
+                    if (AL.EqualsIgnoreCase(function, "countdistinct"))
                     {
                         isAggregate = true;
                         break;
@@ -565,7 +565,7 @@ namespace ceo190K
             bool found = false;
             foreach (string item in list)
             {
-                if (AL.tS(name, item))
+                if (AL.EqualsIgnoreCase(name, item))
                 {
                     found = true;
                     break;
@@ -592,7 +592,7 @@ namespace ceo190K
             {
             }
 
-            if (!AL.fM(functionName))
+            if (!AL.IsNullOrEmpty(functionName))
             {
                 supported = true;
             }
@@ -621,7 +621,7 @@ namespace ceo190K
         {
             if (this.dfe)
             {
-                if (!AL.fM(this.i))
+                if (!AL.IsNullOrEmpty(this.i))
                 {
                     if (ODataRequestBuilder.x(column))
                     {
@@ -646,7 +646,7 @@ namespace ceo190K
                     ODataRequestBuilder.V(columnName, select, selected);
                 }
             }
-            else if (!AL.tH(column.GetExtraInfo("other:isnavigation"), false))
+            else if (!AL.ParseBool(column.GetExtraInfo("other:isnavigation"), false))
             {
                 ODataRequestBuilder.V(columnName, select, selected);
             }
@@ -668,7 +668,7 @@ namespace ceo190K
             foreach (SqlOrderSpec spec in statement.GetOrderBy())
             {
                 string path = U(spec, this.C, this.i, this.a, this.applyParts.HasNoTransformations(), this.aggregateFunctions, aliases);
-                if (!AL.fM(path))
+                if (!AL.IsNullOrEmpty(path))
                 {
                     ODataRequestBuilder.V(path + (spec.GetOrder() == SortOrder.Desc ? " desc" : ""), orderBy, (SimpleList<string>)null);
                 }
@@ -690,11 +690,11 @@ namespace ceo190K
             {
                 SqlGeneralColumn column = (SqlGeneralColumn)spec.GetExpr();
                 string columnName = column.GetColumnName();
-                ColumnInfo info = QueryHelpers.A(columnName, columns);
-                if (!AL.tH(info.GetExtraInfo("other:iscollection"), false) && !AL.tH(info.GetExtraInfo("other:isnavigation"), false) && AL.tH(info.GetExtraInfo("other:supportsorderby"), true))
+                ColumnInfo info = QueryHelpers.ColumnByName(columnName, columns);
+                if (!AL.ParseBool(info.GetExtraInfo("other:iscollection"), false) && !AL.ParseBool(info.GetExtraInfo("other:isnavigation"), false) && AL.ParseBool(info.GetExtraInfo("other:supportsorderby"), true))
                 {
                     string path = GetColumnPath(column, columns, navigationPath);
-                    if ((!plainQuery || !AL.tS("navigation_set", navigationMode)) && !path.StartsWith("EvdeFen/"))
+                    if ((!plainQuery || !AL.EqualsIgnoreCase("navigation_set", navigationMode)) && !path.StartsWith("EvdeFen/"))
                     {
                         orderBy = path;
                     }
@@ -706,7 +706,7 @@ namespace ceo190K
                 j((SqlFormulaColumn)spec.GetExpr(), key);
                 if (aliases != null && aliases.ContainsKey(key.ToString()))
                 {
-                    orderBy = aliases.E(key.ToString());
+                    orderBy = aliases.Get(key.ToString());
                 }
             }
 
@@ -720,20 +720,20 @@ namespace ceo190K
         private string BuildExpand()
         {
             string expand = "";
-            if (!AL.fM(this.i))
+            if (!AL.IsNullOrEmpty(this.i))
             {
                 TextBuilder options = new TextBuilder();
-                if (this.dev.m.T() > 0)
+                if (this.dev.m.Length() > 0)
                 {
-                    options.lq("$select=" + this.dev.m);
+                    options.Append("$select=" + this.dev.m);
                 }
 
-                if (this.dev.b.T() > 0)
+                if (this.dev.b.Length() > 0)
                 {
-                    options.lq((options.T() > 0 ? ";" : "") + "$filter=" + this.dev.b);
+                    options.Append((options.Length() > 0 ? ";" : "") + "$filter=" + this.dev.b);
                 }
 
-                expand = this.i + (options.T() > 0 ? "(" + options.ToString() + ")" : "");
+                expand = this.i + (options.Length() > 0 ? "(" + options.ToString() + ")" : "");
             }
 
             return expand;
@@ -759,7 +759,7 @@ namespace ceo190K
 
             if (statement.GetCriteria() != null)
             {
-                if (this.odataVersion >= 4 && !AL.fM(this.i))
+                if (this.odataVersion >= 4 && !AL.IsNullOrEmpty(this.i))
                 {
                     this.V(this.dev.b, null, (SqlExpression)statement.GetCriteria(), true, null);
                 }
@@ -769,7 +769,7 @@ namespace ceo190K
 
             string result;
             // A raw EvdeFen.Filter value replaces all built filter text.
-            if (rawFilter.T() > 0)
+            if (rawFilter.Length() > 0)
             {
                 result = rawFilter.ToString();
             }
@@ -798,10 +798,10 @@ namespace ceo190K
                 this.keyLookup.CountKeyColumns(this.C.A());
             }
 
-            ODataQueryTranslator.ex outcome = ODataQueryTranslator.ex.eval;
+            ODataQueryTranslator.CriteriaOutcome outcome = ODataQueryTranslator.CriteriaOutcome.eval;
             if (statement.GetCriteria() != null)
             {
-                if (this.odataVersion >= 4 && !AL.fM(this.i))
+                if (this.odataVersion >= 4 && !AL.IsNullOrEmpty(this.i))
                 {
                     this.V(this.dev.b, null, (SqlExpression)statement.GetCriteria(), true, null);
                 }
@@ -810,7 +810,7 @@ namespace ceo190K
             }
 
             bool pushedDown;
-            if (outcome == ex.skipsql || (!this.filterPushedDown))
+            if (outcome == CriteriaOutcome.skipsql || (!this.filterPushedDown))
             {
                 pushedDown = false;
             }
@@ -828,23 +828,23 @@ namespace ceo190K
         /// dropped (skipsql). Any dropped part clears filterPushedDown, so the caller knows that
         /// rows from the service still have to be filtered locally.
         /// </summary>
-        protected internal virtual ODataQueryTranslator.ex V(TextBuilder filter, TextBuilder rawFilter, SqlExpression expression, bool forExpand, TypedHashtable<string, string> aliases)
+        protected internal virtual ODataQueryTranslator.CriteriaOutcome V(TextBuilder filter, TextBuilder rawFilter, SqlExpression expression, bool forExpand, TypedHashtable<string, string> aliases)
         {
-            ODataQueryTranslator.ex result = ex.eval;
+            ODataQueryTranslator.CriteriaOutcome result = CriteriaOutcome.eval;
             if (expression is SqlCondition)
             {
                 SqlCondition condition = (SqlCondition)expression;
                 TextBuilder left = new TextBuilder();
-                ODataQueryTranslator.ex leftResult = this.V(left, rawFilter, condition.GetLeft(), forExpand, aliases);
+                ODataQueryTranslator.CriteriaOutcome leftResult = this.V(left, rawFilter, condition.GetLeft(), forExpand, aliases);
                 SqlLogicalOperator logicOp = condition.GetLogicOp();
                 string separator = "";
                 // The separator is only needed once the left side produced text. When the left
                 // side is empty, the right side is emitted without a leading " and " or " or ".
-                if (logicOp == SqlLogicalOperator.And && left.T() > 1)
+                if (logicOp == SqlLogicalOperator.And && left.Length() > 1)
                 {
                     separator = " and ";
                 }
-                else if (logicOp == SqlLogicalOperator.Or && left.T() > 1)
+                else if (logicOp == SqlLogicalOperator.Or && left.Length() > 1)
                 {
                     separator = " or ";
                     // A key lookup by path is only valid for a pure AND of key equalities. Any OR
@@ -853,38 +853,38 @@ namespace ceo190K
                 }
 
                 TextBuilder right = new TextBuilder();
-                ODataQueryTranslator.ex rightResult = this.V(right, rawFilter, condition.GetRight(), forExpand, aliases);
+                ODataQueryTranslator.CriteriaOutcome rightResult = this.V(right, rawFilter, condition.GetRight(), forExpand, aliases);
                 TextBuilder combined = new TextBuilder();
-                if (leftResult != ex.skipsql && left.T() > 0)
+                if (leftResult != CriteriaOutcome.skipsql && left.Length() > 0)
                 {
                     // Every piece is capped below 1000 characters. Text that would reach the cap
                     // is dropped and marked as not pushed down, rather than sent as an overlong
                     // request.
-                    if (combined.T() + left.T() < 1000)
+                    if (combined.Length() + left.Length() < 1000)
                     {
-                        combined.lq(left);
+                        combined.Append(left);
                     }
                     else
                     {
-                        leftResult = ex.skipsql;
+                        leftResult = CriteriaOutcome.skipsql;
                         this.filterPushedDown = false;
                     }
                 }
 
-                if (rightResult != ex.skipsql && right.T() > 0)
+                if (rightResult != CriteriaOutcome.skipsql && right.Length() > 0)
                 {
-                    if (combined.T() + right.T() < 1000)
+                    if (combined.Length() + right.Length() < 1000)
                     {
-                        if (combined.T() > 0)
+                        if (combined.Length() > 0)
                         {
-                            combined.lq(separator);
+                            combined.Append(separator);
                         }
 
-                        combined.lq(right);
+                        combined.Append(right);
                     }
                     else
                     {
-                        rightResult = ex.skipsql;
+                        rightResult = CriteriaOutcome.skipsql;
                         this.filterPushedDown = false;
                     }
                 }
@@ -892,30 +892,30 @@ namespace ceo190K
                 // Under OR, dropping one side would narrow the result and lose rows. So if either
                 // side was skipped, the whole OR is discarded, and the local filter then sees
                 // every row.
-                if ((leftResult == ex.skipsql || rightResult == ex.skipsql) && logicOp == SqlLogicalOperator.Or)
+                if ((leftResult == CriteriaOutcome.skipsql || rightResult == CriteriaOutcome.skipsql) && logicOp == SqlLogicalOperator.Or)
                 {
-                    combined.E(0);
+                    combined.SetLength(0);
                 }
 
-                if ((leftResult == ex.skipsql || rightResult == ex.skipsql) && logicOp == SqlLogicalOperator.And)
+                if ((leftResult == CriteriaOutcome.skipsql || rightResult == CriteriaOutcome.skipsql) && logicOp == SqlLogicalOperator.And)
                 {
-                    if (filter.N("not ") == filter.T() - 4)
+                    if (filter.LastIndexOf("not ") == filter.Length() - 4)
                     {
-                        combined.E(filter.T() - 4);
+                        combined.SetLength(filter.Length() - 4);
                     }
                 }
 
                 // Under AND, a dropped side only widens the result, so the remaining side is still
                 // sent. The final local filtering removes the extra rows.
-                if (combined.T() > 0 && combined.T() + filter.T() < 1000)
+                if (combined.Length() > 0 && combined.Length() + filter.Length() < 1000)
                 {
                     // OR groups are parenthesised so they keep their meaning when joined to
                     // neighbours with " and ".
-                    filter.lq((logicOp == SqlLogicalOperator.Or ? "(" : "") + combined.ToString() + (logicOp == SqlLogicalOperator.Or ? ")" : ""));
+                    filter.Append((logicOp == SqlLogicalOperator.Or ? "(" : "") + combined.ToString() + (logicOp == SqlLogicalOperator.Or ? ")" : ""));
                 }
                 else
                 {
-                    result = ex.skipsql;
+                    result = CriteriaOutcome.skipsql;
                     this.filterPushedDown = false;
                 }
             }
@@ -923,13 +923,13 @@ namespace ceo190K
             {
                 // A negation cannot be expressed as a key path, so the key lookup is turned off.
                 this.keyLookup.KeyValues = null;
-                filter.lq("not ");
+                filter.Append("not ");
                 result = this.V(filter, rawFilter, ((SqlConditionNot)expression).GetCondition(), forExpand, aliases);
                 // The 4 characters removed are exactly "not ", which was appended above. Removing
                 // them keeps a skipped inner condition from leaving a dangling "not ".
-                if (result == ex.skipsql)
+                if (result == CriteriaOutcome.skipsql)
                 {
-                    filter.C(filter.T() - 4, filter.T());
+                    filter.Delete(filter.Length() - 4, filter.Length());
                 }
             }
             else if (expression is SqlFormulaColumn)
@@ -939,22 +939,22 @@ namespace ceo190K
                 if (this.dfi)
                 {
                     this.keyLookup.KeyValues = null;
-                    eM operand = this.ResolveFormulaOperand((SqlFormulaColumn)expression, aliases);
-                    if (!AL.fM(operand.C))
+                    TypedOperand operand = this.ResolveFormulaOperand((SqlFormulaColumn)expression, aliases);
+                    if (!AL.IsNullOrEmpty(operand.C))
                     {
-                        filter.lq(operand.C);
+                        filter.Append(operand.C);
                     }
                 }
                 else
                 {
-                    result = ex.skipsql;
+                    result = CriteriaOutcome.skipsql;
                 }
             }
             else if (expression is SqlCriteria)
             {
                 SqlCriteria criteria = (SqlCriteria)expression;
-                eM leftOperand = new eM();
-                eM rightOperand = new eM();
+                TypedOperand leftOperand = new TypedOperand();
+                TypedOperand rightOperand = new TypedOperand();
                 try
                 {
                     if (criteria.GetLeft() is SqlGeneralColumn)
@@ -963,17 +963,17 @@ namespace ceo190K
                     }
                     else if (criteria.GetLeft() is SqlValueExpression)
                     {
-                        leftOperand = (eM)QueryHelpers.Z((SqlValueExpression)criteria.GetLeft(), (ComparisonOperand)new eM());
+                        leftOperand = (TypedOperand)QueryHelpers.OperandFromValue((SqlValueExpression)criteria.GetLeft(), (ComparisonOperand)new TypedOperand());
                     }
                     else if (criteria.GetLeft() is SqlFormulaColumn)
                     {
-                        if (this.dfi || (aliases != null && aliases.m() > 0))
+                        if (this.dfi || (aliases != null && aliases.Size() > 0))
                         {
                             leftOperand = this.ResolveFormulaOperand((SqlFormulaColumn)criteria.GetLeft(), aliases);
                         }
                         else
                         {
-                            result = ex.skipsql;
+                            result = CriteriaOutcome.skipsql;
                         }
                     }
 
@@ -983,7 +983,7 @@ namespace ceo190K
                     }
                     else if (criteria.GetRight() is SqlValueExpression)
                     {
-                        rightOperand = (eM)QueryHelpers.Z((SqlValueExpression)criteria.GetRight(), (ComparisonOperand)new eM());
+                        rightOperand = (TypedOperand)QueryHelpers.OperandFromValue((SqlValueExpression)criteria.GetRight(), (ComparisonOperand)new TypedOperand());
                     }
                     else if (criteria.GetRight() is SqlFormulaColumn)
                     {
@@ -993,16 +993,16 @@ namespace ceo190K
                         }
                         else
                         {
-                            result = ex.skipsql;
+                            result = CriteriaOutcome.skipsql;
                         }
                     }
                     else if (criteria.GetRight() is SqlExpressionList)
                     {
-                        rightOperand = (eM)QueryHelpers.Tm((SqlExpressionList)criteria.GetRight(), (ComparisonOperand)new eM());
+                        rightOperand = (TypedOperand)QueryHelpers.OperandFromList((SqlExpressionList)criteria.GetRight(), (ComparisonOperand)new TypedOperand());
                     }
                     else if (criteria.GetRight() is SqlSubQueryExpression)
                     {
-                        result = ex.skipsql;
+                        result = CriteriaOutcome.skipsql;
                     }
                 }
                 catch (OperationException error)
@@ -1012,7 +1012,7 @@ namespace ceo190K
                     this.keyLookup.KeyValues = null;
                     if (error.S().Equals("SQL Exception"))
                     {
-                        result = ex.skipsql;
+                        result = CriteriaOutcome.skipsql;
                     }
                     else
                     {
@@ -1025,12 +1025,12 @@ namespace ceo190K
                 // the lookup off, instead of overwriting the first value.
                 if (this.keyLookup.KeyValues != null && criteria.GetOperator() == ComparisonType.EQUAL && (criteria.GetLeft() is SqlGeneralColumn) && leftOperand.T != null && leftOperand.T.GetIsKey() && leftOperand.D != QueryHelpers.OperandKind.KEYWORD_TABLE && (criteria.GetRight() is SqlValueExpression) && !this.keyLookup.KeyValues.ContainsKey(leftOperand.T))
                 {
-                    this.keyLookup.KeyValues.tk(leftOperand.T, rightOperand.C);
+                    this.keyLookup.KeyValues.Put(leftOperand.T, rightOperand.C);
                     this.keyLookup.MatchedKeyCount += 1;
                 }
                 else if (this.keyLookup.KeyValues != null && criteria.GetOperator() == ComparisonType.EQUAL && (criteria.GetRight() is SqlGeneralColumn) && rightOperand.T != null && rightOperand.T.GetIsKey() && rightOperand.D != QueryHelpers.OperandKind.KEYWORD_TABLE && (criteria.GetLeft() is SqlValueExpression) && !this.keyLookup.KeyValues.ContainsKey(rightOperand.T))
                 {
-                    this.keyLookup.KeyValues.tk(rightOperand.T, leftOperand.C);
+                    this.keyLookup.KeyValues.Put(rightOperand.T, leftOperand.C);
                     this.keyLookup.MatchedKeyCount += 1;
                 }
                 else
@@ -1041,7 +1041,7 @@ namespace ceo190K
                 bool filterable;
                 // Columns flagged as not supporting filters make the criterion unsendable. A
                 // missing flag counts as supported.
-                if ((leftOperand.T == null || AL.tH(leftOperand.T.GetExtraInfo("other:supportsfilter"), true)) && (rightOperand.T == null || AL.tH(rightOperand.T.GetExtraInfo("other:supportsfilter"), true)))
+                if ((leftOperand.T == null || AL.ParseBool(leftOperand.T.GetExtraInfo("other:supportsfilter"), true)) && (rightOperand.T == null || AL.ParseBool(rightOperand.T.GetExtraInfo("other:supportsfilter"), true)))
                 {
                     // A comparison on a collection needs a lambda such as any(...). When
                     // lambdaOperator is "none", no lambda is available, so the criterion is
@@ -1055,22 +1055,22 @@ namespace ceo190K
 
                 if (!filterable)
                 {
-                    result = ex.skipsql;
+                    result = CriteriaOutcome.skipsql;
                 }
                 else if (criteria.GetOperator() == ComparisonType.IN || criteria.GetOperator() == ComparisonType.NOT_IN)
                 {
                     // IN or NOT IN with an empty or missing value list has no OData form, so it is
                     // skipped.
-                    if (rightOperand.l == null || rightOperand.l.f() == 0)
+                    if (rightOperand.l == null || rightOperand.l.Size() == 0)
                     {
-                        result = ex.skipsql;
+                        result = CriteriaOutcome.skipsql;
                     }
                 }
-                else if (rightOperand.l != null && rightOperand.l.f() > 0)
+                else if (rightOperand.l != null && rightOperand.l.Size() > 0)
                 {
-                    result = ex.skipsql;
+                    result = CriteriaOutcome.skipsql;
                 }
-                else if (!forExpand && criteria.GetOperator() == ComparisonType.EQUAL && ((leftOperand.D == QueryHelpers.OperandKind.KEYWORD_TABLE && AL.tS("EvdeFen.Filter", leftOperand.C) && rightOperand.D == QueryHelpers.OperandKind.STRING_CONSTANT) || (rightOperand.D == QueryHelpers.OperandKind.KEYWORD_TABLE && AL.tS("EvdeFen.Filter", rightOperand.C) && leftOperand.D == QueryHelpers.OperandKind.STRING_CONSTANT)))
+                else if (!forExpand && criteria.GetOperator() == ComparisonType.EQUAL && ((leftOperand.D == QueryHelpers.OperandKind.KEYWORD_TABLE && AL.EqualsIgnoreCase("EvdeFen.Filter", leftOperand.C) && rightOperand.D == QueryHelpers.OperandKind.STRING_CONSTANT) || (rightOperand.D == QueryHelpers.OperandKind.KEYWORD_TABLE && AL.EqualsIgnoreCase("EvdeFen.Filter", rightOperand.C) && leftOperand.D == QueryHelpers.OperandKind.STRING_CONSTANT)))
                 {
                     string keyword = "";
                     string value = "";
@@ -1085,15 +1085,15 @@ namespace ceo190K
                         value = leftOperand.C;
                     }
 
-                    if (StringHelpers.I(keyword, "EvdeFen.Filter"))
+                    if (StringHelpers.EqualsIgnoreCase(keyword, "EvdeFen.Filter"))
                     {
-                        rawFilter.E(0);
-                        rawFilter.lq(value);
+                        rawFilter.SetLength(0);
+                        rawFilter.Append(value);
                     }
                 }
                 else if (leftOperand.D == QueryHelpers.OperandKind.KEYWORD_TABLE || rightOperand.D == QueryHelpers.OperandKind.KEYWORD_TABLE)
                 {
-                    result = ex.handled;
+                    result = CriteriaOutcome.handled;
                 }
 
                 string op = "eq";
@@ -1102,14 +1102,14 @@ namespace ceo190K
                 op = this.W(criteria, rightOperand.C);
                 if (op.Equals("skipcriteria"))
                 {
-                    result = ex.skipsql;
+                    result = CriteriaOutcome.skipsql;
                 }
                 else if (this.customFilterColumns != null && (((criteria.GetLeft() is SqlGeneralColumn) && this.customFilterColumns.Contains(((SqlGeneralColumn)criteria.GetLeft()).GetColumnName().ToLower())) || ((criteria.GetRight() is SqlGeneralColumn) && this.customFilterColumns.Contains(((SqlGeneralColumn)criteria.GetRight()).GetColumnName().ToLower()))))
                 {
-                    result = (this.tO(criteria.GetLeft(), criteria.GetOperator(), criteria.GetRight()) ? ex.handled : ex.skipsql);
+                    result = (this.tO(criteria.GetLeft(), criteria.GetOperator(), criteria.GetRight()) ? CriteriaOutcome.handled : CriteriaOutcome.skipsql);
                 }
 
-                bool hasNavigation = !AL.fM(this.i);
+                bool hasNavigation = !AL.IsNullOrEmpty(this.i);
                 bool usesNavigation = false;
                 bool isBaseColumn = false;
                 // When dfe is set, columns that are not base columns belong to the navigation
@@ -1135,12 +1135,12 @@ namespace ceo190K
                             }
                             else
                             {
-                                result = ex.skipsql;
+                                result = CriteriaOutcome.skipsql;
                             }
                         }
                         else if (isBaseColumn && !hasNavigation)
                         {
-                            result = ODataQueryTranslator.ex.handled;
+                            result = ODataQueryTranslator.CriteriaOutcome.handled;
                         }
                     }
 
@@ -1160,7 +1160,7 @@ namespace ceo190K
                             }
                             else
                             {
-                                result = ex.skipsql;
+                                result = CriteriaOutcome.skipsql;
                             }
                         }
                         else if (isBaseColumn && !hasNavigation)
@@ -1174,10 +1174,10 @@ namespace ceo190K
                 // not repeated in the main filter.
                 if (forExpand && usesNavigation)
                 {
-                    result = ex.handled;
+                    result = CriteriaOutcome.handled;
                 }
 
-                if (result == ex.eval)
+                if (result == CriteriaOutcome.eval)
                 {
                     string dataType = ResolveOperandType(leftOperand, rightOperand);
                     string enumType = "";
@@ -1185,25 +1185,25 @@ namespace ceo190K
                     // last '|' is kept, then everything before ".Edm." is taken. For example,
                     // "X|Ns.Kind.Edm.Int32" gives "Ns.Kind". String literals compared with such a
                     // column are formatted as that enum.
-                    if (leftOperand.D == QueryHelpers.OperandKind.MARK_FIELD && (leftOperand.T != null && AL.tH(leftOperand.T.GetExtraInfo("other:isenumeration"), false)) && ((leftOperand.DataType.IndexOf(".Edm.") > -1)))
+                    if (leftOperand.D == QueryHelpers.OperandKind.MARK_FIELD && (leftOperand.T != null && AL.ParseBool(leftOperand.T.GetExtraInfo("other:isenumeration"), false)) && ((leftOperand.DataType.IndexOf(".Edm.") > -1)))
                     {
                         enumType = leftOperand.DataType;
                         if (enumType.IndexOf('|') > -1)
                         {
-                            enumType = StringHelpers.V(enumType, enumType.LastIndexOf('|') + 1);
+                            enumType = StringHelpers.Substring(enumType, enumType.LastIndexOf('|') + 1);
                         }
 
-                        enumType = StringHelpers.V(enumType, 0, enumType.IndexOf(".Edm."));
+                        enumType = StringHelpers.Substring(enumType, 0, enumType.IndexOf(".Edm."));
                     }
-                    else if (rightOperand.D == QueryHelpers.OperandKind.MARK_FIELD && (rightOperand.T != null && AL.tH(rightOperand.T.GetExtraInfo("other:isenumeration"), false)) && ((rightOperand.DataType.IndexOf(".Edm.") > -1)))
+                    else if (rightOperand.D == QueryHelpers.OperandKind.MARK_FIELD && (rightOperand.T != null && AL.ParseBool(rightOperand.T.GetExtraInfo("other:isenumeration"), false)) && ((rightOperand.DataType.IndexOf(".Edm.") > -1)))
                     {
                         enumType = rightOperand.DataType;
                         if (enumType.IndexOf('|') > -1)
                         {
-                            enumType = StringHelpers.V(enumType, enumType.LastIndexOf('|') + 1);
+                            enumType = StringHelpers.Substring(enumType, enumType.LastIndexOf('|') + 1);
                         }
 
-                        enumType = StringHelpers.V(enumType, 0, enumType.IndexOf(".Edm."));
+                        enumType = StringHelpers.Substring(enumType, 0, enumType.IndexOf(".Edm."));
                     }
 
                     string text = "";
@@ -1214,7 +1214,7 @@ namespace ceo190K
                         // IN and NOT IN expand into equalities joined by OR. For example, "Id IN
                         // (1,2)" becomes "(Id eq 1 or Id eq 2)", and NOT IN wraps the same list in
                         // "not(...)".
-                        if (rightOperand.l != null && rightOperand.l.f() > 0)
+                        if (rightOperand.l != null && rightOperand.l.Size() > 0)
                         {
                             TextBuilder alternatives = new TextBuilder();
                             if (leftOperand.D == QueryHelpers.OperandKind.STRING_CONSTANT || leftOperand.D == QueryHelpers.OperandKind.NUMERIC_CONSTANT || leftOperand.D == QueryHelpers.OperandKind.DATE_CONSTANT || leftOperand.D == QueryHelpers.OperandKind.DATETIME_CONSTANT || leftOperand.D == QueryHelpers.OperandKind.TIME_CONSTANT)
@@ -1222,14 +1222,14 @@ namespace ceo190K
                                 leftOperand.C = this.K(leftOperand.C, dataType, (leftOperand.D == QueryHelpers.OperandKind.STRING_CONSTANT) ? enumType : "");
                             }
 
-                            ICursor<string> values = rightOperand.l.C();
+                            ICursor<string> values = rightOperand.l.GetCursor();
                             try
                             {
                                 while (values.MoveNext())
                                 {
                                     string value = values.Current;
                                     string formatted = this.K(value, dataType, (rightOperand.D == QueryHelpers.OperandKind.STRING_CONSTANT) ? enumType : "");
-                                    alternatives.lq(((alternatives.T() > 0) ? " or " : "") + leftOperand.C + " eq " + formatted);
+                                    alternatives.Append(((alternatives.Length() > 0) ? " or " : "") + leftOperand.C + " eq " + formatted);
                                 }
                             }
                             finally
@@ -1241,7 +1241,7 @@ namespace ceo190K
                                 }
                             }
 
-                            if (alternatives.T() > 0)
+                            if (alternatives.Length() > 0)
                             {
                                 if (criteria.GetOperator() == ComparisonType.NOT_IN)
                                 {
@@ -1262,9 +1262,9 @@ namespace ceo190K
                             // Collections whose element type is not an Edm primitive or enum
                             // cannot be compared inside a lambda. Such a criterion is skipped, or
                             // rejected with an error when dfg is set.
-                            if (dataType.IndexOf("Edm.") == -1 && AL.fM(enumType))
+                            if (dataType.IndexOf("Edm.") == -1 && AL.IsNullOrEmpty(enumType))
                             {
-                                result = ex.skipsql;
+                                result = CriteriaOutcome.skipsql;
                                 if (this.dfg)
                                 {
                                     throw new OperationException("500", "Unable to support filtering on collections of complex types.");
@@ -1277,7 +1277,7 @@ namespace ceo190K
                                 // example, "5 gt Tags" becomes "Tags/any(x: x lt 5)".
                                 if (leftOperand.D != QueryHelpers.OperandKind.MARK_FIELD)
                                 {
-                                    eM swap = rightOperand;
+                                    TypedOperand swap = rightOperand;
                                     rightOperand = leftOperand;
                                     leftOperand = swap;
                                     if (op.Equals("gt"))
@@ -1309,12 +1309,12 @@ namespace ceo190K
                                         string pattern = rightOperand.C;
                                         if (pattern.IndexOf('%') == 0)
                                         {
-                                            pattern = StringHelpers.V(pattern, 1);
+                                            pattern = StringHelpers.Substring(pattern, 1);
                                         }
 
                                         if (pattern.IndexOf('%') == pattern.Length - 1)
                                         {
-                                            pattern = StringHelpers.V(pattern, 0, pattern.Length - 1);
+                                            pattern = StringHelpers.Substring(pattern, 0, pattern.Length - 1);
                                         }
 
                                         rightOperand.C = pattern;
@@ -1340,7 +1340,7 @@ namespace ceo190K
                             }
                             else
                             {
-                                result = ex.skipsql;
+                                result = CriteriaOutcome.skipsql;
                                 this.filterPushedDown = false;
                             }
                         }
@@ -1387,7 +1387,7 @@ namespace ceo190K
                         text = this.i + "/any(" + this.i + ": " + text + ")";
                     }
 
-                    filter.lq(text);
+                    filter.Append(text);
                 }
             }
             else
@@ -1397,7 +1397,7 @@ namespace ceo190K
 
             // Every skip, wherever it was set above, also marks the filter as not fully pushed
             // down.
-            if (result == ex.skipsql)
+            if (result == CriteriaOutcome.skipsql)
             {
                 this.filterPushedDown = false;
             }
@@ -1420,9 +1420,9 @@ namespace ceo190K
         {
             string result = "";
             string value = pattern.Replace("'", "''");
-            if (value.StartsWith("%") && StringHelpers.V(value, 1).EndsWith("%"))
+            if (value.StartsWith("%") && StringHelpers.Substring(value, 1).EndsWith("%"))
             {
-                value = StringHelpers.V(value, 1, value.Length - 1);
+                value = StringHelpers.Substring(value, 1, value.Length - 1);
                 if (this.odataVersion > 3)
                 {
                     result = "contains(" + column + ",'" + value + "')";
@@ -1434,12 +1434,12 @@ namespace ceo190K
             }
             else if (value.EndsWith("%"))
             {
-                value = StringHelpers.V(value, 0, value.Length - 1);
+                value = StringHelpers.Substring(value, 0, value.Length - 1);
                 result = "startswith(" + column + ", '" + value + "')";
             }
             else if (value.StartsWith("%"))
             {
-                value = StringHelpers.V(value, 1);
+                value = StringHelpers.Substring(value, 1);
                 result = "endswith(" + column + ", '" + value + "')";
             }
             else
@@ -1450,20 +1450,20 @@ namespace ceo190K
             return result;
         }
 
-        private string ResolveOperandType(eM left, eM right)
+        private string ResolveOperandType(TypedOperand left, TypedOperand right)
         {
             string dataType = left.DataType;
-            if (AL.fM(dataType))
+            if (AL.IsNullOrEmpty(dataType))
             {
                 dataType = right.DataType;
             }
 
-            if (AL.fM(dataType))
+            if (AL.IsNullOrEmpty(dataType))
             {
                 dataType = right.DataType;
             }
 
-            if (AL.fM(dataType))
+            if (AL.IsNullOrEmpty(dataType))
             {
                 if (right.D == QueryHelpers.OperandKind.NUMERIC_CONSTANT || left.D == QueryHelpers.OperandKind.NUMERIC_CONSTANT)
                 {
@@ -1562,16 +1562,16 @@ namespace ceo190K
         /// operands, not fields. Dotted paths become slash paths, for example "Address.City"
         /// becomes "Address/City".
         /// </summary>
-        private eM ResolveColumnOperand(SqlGeneralColumn column)
+        private TypedOperand ResolveColumnOperand(SqlGeneralColumn column)
         {
-            eM operand = new eM();
+            TypedOperand operand = new TypedOperand();
             operand.D = QueryHelpers.OperandKind.MARK_FIELD;
-            ColumnInfo info = QueryHelpers.A(column.GetColumnName(), this.C);
+            ColumnInfo info = QueryHelpers.ColumnByName(column.GetColumnName(), this.C);
             operand.T = info;
-            operand.IsCollection = AL.tH(info.GetExtraInfo("other:iscollection"), operand.IsCollection);
+            operand.IsCollection = AL.ParseBool(info.GetExtraInfo("other:iscollection"), operand.IsCollection);
             operand.DataType = info.GetExtraInfo("other:internaldatatype");
             string name = info.GetExtraInfo("other:internalcolumnname");
-            if (AL.fM(name))
+            if (AL.IsNullOrEmpty(name))
             {
                 name = info.GetColumnName();
             }
@@ -1599,9 +1599,9 @@ namespace ceo190K
         /// matched through the key that j builds. An aggregate that is missing from SELECT is an
         /// error, because the $apply output only exposes aliases.
         /// </summary>
-        private eM ResolveFormulaOperand(SqlFormulaColumn formula, TypedHashtable<string, string> aliases)
+        private TypedOperand ResolveFormulaOperand(SqlFormulaColumn formula, TypedHashtable<string, string> aliases)
         {
-            eM operand = new eM();
+            TypedOperand operand = new TypedOperand();
             operand.D = QueryHelpers.OperandKind.FORMULA;
             if (!m(formula, this.aggregateFunctions))
             {
@@ -1613,7 +1613,7 @@ namespace ceo190K
                 j(formula, key);
                 if (aliases.ContainsKey(key.ToString()))
                 {
-                    operand.C = aliases.E(key.ToString());
+                    operand.C = aliases.Get(key.ToString());
                 }
                 else
                 {
@@ -1636,14 +1636,14 @@ namespace ceo190K
             foreach (SqlExpression expression in expressions)
             {
                 string path = V(expression, columns, quoted, navigationPath);
-                if (!AL.fM(path))
+                if (!AL.IsNullOrEmpty(path))
                 {
-                    groupBy.lq((groupBy.T() > 0 ? "," : "")).lq(AL.ff(path));
+                    groupBy.Append((groupBy.Length() > 0 ? "," : "")).Append(AL.EscapeUrl(path));
                 }
             }
 
             string result;
-            if (groupBy.T() > 0)
+            if (groupBy.Length() > 0)
             {
                 result = "(" + groupBy.ToString() + ")";
             }
@@ -1696,8 +1696,8 @@ namespace ceo190K
                     if ((column is SqlFormulaColumn) && m((SqlFormulaColumn)column, this.aggregateFunctions))
                     {
                         j(column, key);
-                        aliases.tk(key.ToString(), column.GetAlias());
-                        key.E(0);
+                        aliases.Put(key.ToString(), column.GetAlias());
+                        key.SetLength(0);
                     }
                 }
 
@@ -1720,8 +1720,8 @@ namespace ceo190K
                 if ((column is SqlFormulaColumn) && m((SqlFormulaColumn)column, functions))
                 {
                     j(column, key);
-                    aliases.tk(key.ToString(), column.GetAlias());
-                    key.E(0);
+                    aliases.Put(key.ToString(), column.GetAlias());
+                    key.SetLength(0);
                 }
             }
 
@@ -1735,19 +1735,19 @@ namespace ceo190K
         /// </summary>
         public static void j(SqlColumn column, TextBuilder key)
         {
-            key.lq(column.GetColumnName());
+            key.Append(column.GetColumnName());
             if (column is SqlFormulaColumn)
             {
                 foreach (SqlExpression parameter in ((SqlFormulaColumn)column).GetParameters())
                 {
-                    key.lq("_");
+                    key.Append("_");
                     if (parameter is SqlColumn)
                     {
                         j((SqlColumn)parameter, key);
                     }
                     else if (parameter is SqlValueExpression)
                     {
-                        key.lq(((SqlValueExpression)parameter)
+                        key.Append(((SqlValueExpression)parameter)
                             .GetParameterValueAsString());
                     }
                 }
@@ -1777,14 +1777,14 @@ namespace ceo190K
                 throw ODataErrors.V(code, message, arguments);
             }
 
-            builder.lq((!functionName.Equals("expr") ? functionName : "")).lq("(");
+            builder.Append((!functionName.Equals("expr") ? functionName : "")).Append("(");
             // contains and substringof take their arguments in opposite order. When the SQL name
             // differs from the mapped name, the two arguments are swapped.
-            if (formula.GetParameters().Size() == 2 && ((functionName.Equals("contains") && AL.tS("substringof", formula
-                .GetColumnName())) || (functionName.Equals("substringof") && AL.tS("contains", formula.GetColumnName()))))
+            if (formula.GetParameters().Size() == 2 && ((functionName.Equals("contains") && AL.EqualsIgnoreCase("substringof", formula
+                .GetColumnName())) || (functionName.Equals("substringof") && AL.EqualsIgnoreCase("contains", formula.GetColumnName()))))
             {
                 this.AppendFunctionArgument(formula.GetParameters().Get(1), parameterTypes[1], builder);
-                builder.lq(", ");
+                builder.Append(", ");
                 this.AppendFunctionArgument(formula.GetParameters().Get(0), parameterTypes[0], builder);
             }
             else if (formula.GetParameters().Size() == 3 && (functionName.Equals("expr")))
@@ -1798,14 +1798,14 @@ namespace ceo190K
                 {
                     if (index > 0)
                     {
-                        builder.lq(", ");
+                        builder.Append(", ");
                     }
 
                     this.AppendFunctionArgument(formula.GetParameters().Get(index), parameterTypes[index], builder);
                 }
             }
 
-            builder.lq(")");
+            builder.Append(")");
             return builder.ToString();
         }
 
@@ -1813,11 +1813,11 @@ namespace ceo190K
         {
             if (argument is SqlFormulaColumn)
             {
-                builder.lq(this.FormatFunction((SqlFormulaColumn)argument));
+                builder.Append(this.FormatFunction((SqlFormulaColumn)argument));
             }
             else if (argument is SqlGeneralColumn)
             {
-                builder.lq(GetColumnPath((SqlGeneralColumn)argument, this.C, this.i));
+                builder.Append(GetColumnPath((SqlGeneralColumn)argument, this.C, this.i));
             }
             else if (argument is SqlValueExpression)
             {
@@ -1825,12 +1825,12 @@ namespace ceo190K
                     .GetParameterValueAsString();
                 if (parameterType.Equals("datatype"))
                 {
-                    value = EdmTypes.p(value);
-                    builder.lq(value);
+                    value = EdmTypes.FromTypeName(value);
+                    builder.Append(value);
                 }
                 else
                 {
-                    builder.lq(this.K(value, parameterType, ""));
+                    builder.Append(this.K(value, parameterType, ""));
                 }
             }
             else if (argument is SqlCriteria)
@@ -1846,15 +1846,15 @@ namespace ceo190K
         private static string GetAggregateName(SqlFormulaColumn formula, SqlFormulaColumn parent)
         {
             string name = formula.GetColumnName();
-            if (AL.tS(formula.GetColumnName(), "avg"))
+            if (AL.EqualsIgnoreCase(formula.GetColumnName(), "avg"))
             {
                 name = "average";
             }
-            else if (parent == null && AL.tS(formula.GetColumnName(), "count") && (formula.GetParameters().Size() == 0 || (formula.GetParameters().Size() == 1 && (formula.GetParameters().Get(0) is SqlGeneralColumn))))
+            else if (parent == null && AL.EqualsIgnoreCase(formula.GetColumnName(), "count") && (formula.GetParameters().Size() == 0 || (formula.GetParameters().Size() == 1 && (formula.GetParameters().Get(0) is SqlGeneralColumn))))
             {
                 name = "$count";
             }
-            else if (AL.tS(formula.GetColumnName(), "distinct") && parent != null && AL.tS("count", parent.GetColumnName()))
+            else if (AL.EqualsIgnoreCase(formula.GetColumnName(), "distinct") && parent != null && AL.EqualsIgnoreCase("count", parent.GetColumnName()))
             {
                 name = "countdistinct";
             }
@@ -1912,7 +1912,7 @@ namespace ceo190K
             bool known = false;
             foreach (string function in O)
             {
-                if (AL.tS(function, name))
+                if (AL.EqualsIgnoreCase(function, name))
                 {
                     known = true;
                     break;
@@ -2122,7 +2122,7 @@ namespace ceo190K
             }
             else if (name.Equals("cast") && formula.GetParameters().Size() == 2 && ((formula.GetParameters().Get(1) is SqlValueExpression)))
             {
-                type = EdmTypes.p(((SqlValueExpression)formula.GetParameters().Get(1)).GetParameterValueAsString());
+                type = EdmTypes.FromTypeName(((SqlValueExpression)formula.GetParameters().Get(1)).GetParameterValueAsString());
                 type = type.ToLower();
             }
 
@@ -2136,7 +2136,7 @@ namespace ceo190K
         private string GetAggregateReturnType(SqlFormulaColumn formula)
         {
             string type = "edm.int";
-            if (!AL.tS(formula.GetColumnName(), "count") && (AL.tS("min", formula.GetColumnName()) || AL.tS("max", formula.GetColumnName()) || (AL.tS("sum", formula.GetColumnName())) || AL.tS("avg", formula.GetColumnName())))
+            if (!AL.EqualsIgnoreCase(formula.GetColumnName(), "count") && (AL.EqualsIgnoreCase("min", formula.GetColumnName()) || AL.EqualsIgnoreCase("max", formula.GetColumnName()) || (AL.EqualsIgnoreCase("sum", formula.GetColumnName())) || AL.EqualsIgnoreCase("avg", formula.GetColumnName())))
             {
                 if (formula.GetParameters().Size() > 0)
                 {
@@ -2151,21 +2151,21 @@ namespace ceo190K
                     }
                     else if ((parameter is SqlValueExpression))
                     {
-                        type = EdmTypes.S(((SqlValueExpression)parameter)
+                        type = EdmTypes.FromDataType(((SqlValueExpression)parameter)
                             .GetParameterDataType());
                     }
                 }
 
-                if (AL.tS("sum", formula.GetColumnName()))
+                if (AL.EqualsIgnoreCase("sum", formula.GetColumnName()))
                 {
-                    if (!AL.tS(type, "edm.double") && !AL.tS(type, "edm.decimal"))
+                    if (!AL.EqualsIgnoreCase(type, "edm.double") && !AL.EqualsIgnoreCase(type, "edm.decimal"))
                     {
                         type = "edm.int64";
                     }
                 }
-                else if (AL.tS("avg", formula.GetColumnName()))
+                else if (AL.EqualsIgnoreCase("avg", formula.GetColumnName()))
                 {
-                    if (!AL.tS(type, "edm.double") && !AL.tS(type, "edm.decimal"))
+                    if (!AL.EqualsIgnoreCase(type, "edm.double") && !AL.EqualsIgnoreCase(type, "edm.decimal"))
                     {
                         type = "edm.double";
                     }
@@ -2185,7 +2185,7 @@ namespace ceo190K
             bool isPseudo = false;
             if (((IColumnListing<ColumnInfo>)this.C).H(columnName))
             {
-                isPseudo = AL.tH(this.C.r(columnName).GetExtraInfo("IsPseudoColumn"), isPseudo);
+                isPseudo = AL.ParseBool(this.C.r(columnName).GetExtraInfo("IsPseudoColumn"), isPseudo);
             }
 
             return isPseudo;
@@ -2203,7 +2203,7 @@ namespace ceo190K
             {
                 isKeyword = true;
             }
-            else if (((IColumnListing<ColumnInfo>)this.C).H(columnName) && AL.tH(this.C.r(columnName).GetExtraInfo
+            else if (((IColumnListing<ColumnInfo>)this.C).H(columnName) && AL.ParseBool(this.C.r(columnName).GetExtraInfo
                 ("ispseudocolumn"), false))
             {
                 isKeyword = true;
@@ -2215,7 +2215,7 @@ namespace ceo190K
         private string GetColumnDataType(string columnName)
         {
             string dataType = "";
-            ColumnInfo column = QueryHelpers.A(columnName, this.C);
+            ColumnInfo column = QueryHelpers.ColumnByName(columnName, this.C);
             if (column != null)
             {
                 dataType = this.GetInternalDataType(column);
@@ -2238,7 +2238,7 @@ namespace ceo190K
         protected internal static string mm(string columnName, TableColumns columns)
         {
             string internalName = columnName;
-            ColumnInfo column = QueryHelpers.A(columnName, columns);
+            ColumnInfo column = QueryHelpers.ColumnByName(columnName, columns);
             if (column != null)
             {
                 internalName = ODataRequestBuilder.m(column);
@@ -2254,13 +2254,13 @@ namespace ceo190K
         private static string GetColumnPath(SqlGeneralColumn column, TableColumns columns, string navigationPath)
         {
             string path = null;
-            if (AL.fM(navigationPath))
+            if (AL.IsNullOrEmpty(navigationPath))
             {
                 path = mm(column.GetColumnName(), columns);
             }
             else
             {
-                ColumnInfo info = QueryHelpers.A(column.GetColumnName(), columns);
+                ColumnInfo info = QueryHelpers.ColumnByName(column.GetColumnName(), columns);
                 if ((ODataRequestBuilder.x(info)))
                 {
                     path = mm(column.GetColumnName(), columns);
@@ -2280,21 +2280,21 @@ namespace ceo190K
         /// </summary>
         private static void AppendTransformation(TextBuilder builder, string name, string value)
         {
-            if (!AL.fM(value))
+            if (!AL.IsNullOrEmpty(value))
             {
-                builder.lq((builder.T() > 0 ? "/" : "")).lq(name)
-                    .lq("(").lq(value).lq(")");
+                builder.Append((builder.Length() > 0 ? "/" : "")).Append(name)
+                    .Append("(").Append(value).Append(")");
             }
         }
 
         private void AppendArithmetic(TextBuilder builder, SqlFormulaColumn formula, SqlExpression leftOperand, SqlExpression operatorExpression, SqlExpression rightOperand)
         {
             string op = this.GetArithmeticOperator(operatorExpression);
-            ODataQueryTranslator.eJ left = this.DescribeOperand(leftOperand, "edm.double");
-            ODataQueryTranslator.eJ right = this.DescribeOperand(rightOperand, "edm.double");
+            ODataQueryTranslator.OperandType left = this.DescribeOperand(leftOperand, "edm.double");
+            ODataQueryTranslator.OperandType right = this.DescribeOperand(rightOperand, "edm.double");
             this.AlignTypes(left, right);
             this.AppendFunctionArgument(leftOperand, left.DataType, builder);
-            builder.lq(" ").lq(op).lq(" ");
+            builder.Append(" ").Append(op).Append(" ");
             this.AppendFunctionArgument(rightOperand, right.DataType, builder);
         }
 
@@ -2302,15 +2302,15 @@ namespace ceo190K
         /// A literal (not fixed) adopts a type combined with the fixed side, so that for example 2
         /// * Price is formatted to match Price's type.
         /// </summary>
-        private void AlignTypes(ODataQueryTranslator.eJ left, ODataQueryTranslator.eJ right)
+        private void AlignTypes(ODataQueryTranslator.OperandType left, ODataQueryTranslator.OperandType right)
         {
             if (!left.IsFixed && right.IsFixed)
             {
-                left.DataType = EdmTypes.K(left.DataType, right.DataType);
+                left.DataType = EdmTypes.CommonType(left.DataType, right.DataType);
             }
             else if (left.IsFixed && !right.IsFixed)
             {
-                right.DataType = EdmTypes.K(left.DataType, right.DataType);
+                right.DataType = EdmTypes.CommonType(left.DataType, right.DataType);
             }
         }
 
@@ -2321,7 +2321,7 @@ namespace ceo190K
         private static bool HasFixedType(SqlFormulaColumn formula)
         {
             bool isFixed = true;
-            if (AL.tS(formula.GetColumnName(), "round") || AL.tS(formula.GetColumnName(), "floor") || AL.tS(formula.GetColumnName(), "ceiling") || AL.tS(formula.GetColumnName(), "expr"))
+            if (AL.EqualsIgnoreCase(formula.GetColumnName(), "round") || AL.EqualsIgnoreCase(formula.GetColumnName(), "floor") || AL.EqualsIgnoreCase(formula.GetColumnName(), "ceiling") || AL.EqualsIgnoreCase(formula.GetColumnName(), "expr"))
             {
                 isFixed = false;
             }
@@ -2331,9 +2331,9 @@ namespace ceo190K
 
         private string GetExpressionType(SqlFormulaColumn formula)
         {
-            ODataQueryTranslator.eJ left = null;
+            ODataQueryTranslator.OperandType left = null;
             string op = null;
-            ODataQueryTranslator.eJ right = null;
+            ODataQueryTranslator.OperandType right = null;
             if (formula.GetParameters().Size() >= 1)
             {
                 op = this.GetArithmeticOperator(formula.GetParameters().Get(0));
@@ -2357,14 +2357,14 @@ namespace ceo190K
         /// type. mul and div prefer a floating type, with div falling back to Edm.Double. mod gives
         /// Edm.Int32 for a floating left side and otherwise keeps the left type.
         /// </summary>
-        private string GetArithmeticType(ODataQueryTranslator.eJ left, string op, ODataQueryTranslator.eJ right)
+        private string GetArithmeticType(ODataQueryTranslator.OperandType left, string op, ODataQueryTranslator.OperandType right)
         {
             string type = "Edm.Double";
             if (left != null && right != null && op != null)
             {
                 if (op.Equals("add") || (op.Equals("sub")))
                 {
-                    if (AL.tS(left.DataType, right.DataType))
+                    if (AL.EqualsIgnoreCase(left.DataType, right.DataType))
                     {
                         type = left.DataType;
                     }
@@ -2379,13 +2379,13 @@ namespace ceo190K
                 }
                 else if (op.Equals("mul"))
                 {
-                    if ((AL.tS(left.DataType, "Edm.Double") || AL.tS(left.DataType, "Edm.Decimal")))
+                    if ((AL.EqualsIgnoreCase(left.DataType, "Edm.Double") || AL.EqualsIgnoreCase(left.DataType, "Edm.Decimal")))
                     {
-                        if (AL.tS(left.DataType, right.DataType))
+                        if (AL.EqualsIgnoreCase(left.DataType, right.DataType))
                         {
                             type = left.DataType;
                         }
-                        else if ((AL.tS(right.DataType, "Edm.Double") || AL.tS(right.DataType, "Edm.Decimal")))
+                        else if ((AL.EqualsIgnoreCase(right.DataType, "Edm.Double") || AL.EqualsIgnoreCase(right.DataType, "Edm.Decimal")))
                         {
                             if (left.IsFixed)
                             {
@@ -2403,25 +2403,25 @@ namespace ceo190K
                     }
                     else
                     {
-                        if ((AL.tS(right.DataType, "Edm.Double") || AL.tS(right.DataType, "Edm.Decimal")))
+                        if ((AL.EqualsIgnoreCase(right.DataType, "Edm.Double") || AL.EqualsIgnoreCase(right.DataType, "Edm.Decimal")))
                         {
                             type = right.DataType;
                         }
                         else
                         {
-                            type = EdmTypes.K(left.DataType, right.DataType);
+                            type = EdmTypes.CommonType(left.DataType, right.DataType);
                         }
                     }
                 }
                 else if (op.Equals("div"))
                 {
-                    if ((AL.tS(left.DataType, "Edm.Double") || AL.tS(left.DataType, "Edm.Decimal")))
+                    if ((AL.EqualsIgnoreCase(left.DataType, "Edm.Double") || AL.EqualsIgnoreCase(left.DataType, "Edm.Decimal")))
                     {
-                        if (AL.tS(left.DataType, right.DataType))
+                        if (AL.EqualsIgnoreCase(left.DataType, right.DataType))
                         {
                             type = left.DataType;
                         }
-                        else if ((AL.tS(right.DataType, "Edm.Double") || AL.tS(right.DataType, "Edm.Decimal")))
+                        else if ((AL.EqualsIgnoreCase(right.DataType, "Edm.Double") || AL.EqualsIgnoreCase(right.DataType, "Edm.Decimal")))
                         {
                             if (left.IsFixed)
                             {
@@ -2439,7 +2439,7 @@ namespace ceo190K
                     }
                     else
                     {
-                        if ((AL.tS(right.DataType, "Edm.Double") || AL.tS(right.DataType, "Edm.Decimal")))
+                        if ((AL.EqualsIgnoreCase(right.DataType, "Edm.Double") || AL.EqualsIgnoreCase(right.DataType, "Edm.Decimal")))
                         {
                             type = right.DataType;
                         }
@@ -2451,7 +2451,7 @@ namespace ceo190K
                 }
                 else if (op.Equals("mod"))
                 {
-                    if ((AL.tS(left.DataType, "Edm.Double") || AL.tS(left.DataType, "Edm.Decimal")))
+                    if ((AL.EqualsIgnoreCase(left.DataType, "Edm.Double") || AL.EqualsIgnoreCase(left.DataType, "Edm.Decimal")))
                     {
                         type = "Edm.Int32";
                     }
@@ -2497,25 +2497,25 @@ namespace ceo190K
             return op;
         }
 
-        private ODataQueryTranslator.eJ DescribeOperand(SqlExpression expression, string defaultType)
+        private ODataQueryTranslator.OperandType DescribeOperand(SqlExpression expression, string defaultType)
         {
-            ODataQueryTranslator.eJ operand = null;
+            ODataQueryTranslator.OperandType operand = null;
             if (expression is SqlFormulaColumn)
             {
-                operand = new ODataQueryTranslator.eJ();
+                operand = new ODataQueryTranslator.OperandType();
                 operand.DataType = this.GetFunctionReturnType((SqlFormulaColumn)expression);
                 operand.IsFixed = HasFixedType((SqlFormulaColumn)expression);
             }
             else if ((expression is SqlGeneralColumn) && !(expression is SqlWildcardColumn))
             {
-                operand = new ODataQueryTranslator.eJ();
+                operand = new ODataQueryTranslator.OperandType();
                 operand.DataType = this.GetColumnDataType(((SqlGeneralColumn)expression).GetColumnName());
                 operand.IsFixed = true;
             }
             else if (expression is SqlValueExpression)
             {
-                operand = new ODataQueryTranslator.eJ();
-                operand.DataType = EdmTypes.S(((SqlValueExpression)expression)
+                operand = new ODataQueryTranslator.OperandType();
+                operand.DataType = EdmTypes.FromDataType(((SqlValueExpression)expression)
                     .GetParameterDataType());
                 operand.IsFixed = false;
             }
@@ -2534,13 +2534,13 @@ namespace ceo190K
         private string filterClause = "";
         private string orderByClause = "";
         private string expandClause = "";
-        protected internal ODataQueryTranslator.eD dev = new ODataQueryTranslator.eD();
+        protected internal ODataQueryTranslator.ExpandOptions dev = new ODataQueryTranslator.ExpandOptions();
         private string[] aggregateFunctions = ODataDefaults.dcu;
         private ODataQueryTranslator.CountMode countMode = ODataQueryTranslator.CountMode.calcNone;
         protected internal TableColumns C = null;
         private SimpleList<string> customFilterColumns = null;
-        private ODataQueryTranslator.ei applyParts = new ODataQueryTranslator.ei();
-        private ODataQueryTranslator.eC keyLookup = new ODataQueryTranslator.eC();
+        private ODataQueryTranslator.ApplyParts applyParts = new ODataQueryTranslator.ApplyParts();
+        private ODataQueryTranslator.KeyPredicateBuilder keyLookup = new ODataQueryTranslator.KeyPredicateBuilder();
         private bool filterPushedDown = true;
         protected internal string i = "";
         protected internal string a = "";
@@ -2603,34 +2603,34 @@ namespace ceo190K
         {
         }
 
-        internal sealed class eM : TextSlot
+        internal sealed class TypedOperand : TextSlot
         {
             public string DataType = "";
             public bool IsCollection = false;
-            public eM()
+            public TypedOperand()
             {
             }
         }
 
-        protected internal sealed class eD
+        protected internal sealed class ExpandOptions
         {
             public TextBuilder m = new TextBuilder();
             public TextBuilder b = new TextBuilder();
-            public eD()
+            public ExpandOptions()
             {
             }
         }
 
-        internal sealed class eJ
+        internal sealed class OperandType
         {
             public string DataType = null;
             public bool IsFixed = false;
-            public eJ()
+            public OperandType()
             {
             }
         }
 
-        protected internal sealed class ei
+        protected internal sealed class ApplyParts
         {
             public bool HasNoTransformations()
             {
@@ -2642,12 +2642,12 @@ namespace ceo190K
             public string Filter = null;
             public string GroupBy = null;
             public string Having = null;
-            public ei()
+            public ApplyParts()
             {
             }
         }
 
-        protected internal sealed class eC
+        protected internal sealed class KeyPredicateBuilder
         {
             /// <summary>
             /// Counted only once, while the count is still 0. Keys whose internal name starts with
@@ -2659,7 +2659,7 @@ namespace ceo190K
                 {
                     foreach (ColumnInfo column in columns)
                     {
-                        if (column.GetIsKey() && (AL.fM(column.GetExtraInfo("other:internalcolumnname")) || !column.GetExtraInfo("other:internalcolumnname").StartsWith("EvdeFen.")))
+                        if (column.GetIsKey() && (AL.IsNullOrEmpty(column.GetExtraInfo("other:internalcolumnname")) || !column.GetExtraInfo("other:internalcolumnname").StartsWith("EvdeFen.")))
                         {
                             this.KeyColumnCount++;
                         }
@@ -2675,54 +2675,54 @@ namespace ceo190K
             /// </summary>
             public string BuildKeyPath(string baseUrl, string entitySet, string resourcePath, string valueFormat, double version, bool formatFlag, string dateFormat, string dateTimeFormat, string dateTimeOffsetFormat, bool sortKeys)
             {
-                if (AL.fM(resourcePath))
+                if (AL.IsNullOrEmpty(resourcePath))
                 {
                     resourcePath = baseUrl + (baseUrl.EndsWith("/") ? "" : "/") + entitySet;
                 }
 
                 TextBuilder keyPath = new TextBuilder();
-                if (this.KeyValues != null && this.KeyValues.m() > 0 && this.KeyValues.m() == this.KeyColumnCount && this.KeyColumnCount == this.MatchedKeyCount)
+                if (this.KeyValues != null && this.KeyValues.Size() > 0 && this.KeyValues.Size() == this.KeyColumnCount && this.KeyColumnCount == this.MatchedKeyCount)
                 {
                     string[] sortedKeys = null;
                     if (sortKeys)
                     {
-                        sortedKeys = new string[this.KeyValues.m()];
+                        sortedKeys = new string[this.KeyValues.Size()];
                     }
 
                     int keyIndex = 0;
-                    keyPath.lq(resourcePath).lq("(");
-                    KeyCursor iterator = this.KeyValues.I();
+                    keyPath.Append(resourcePath).Append("(");
+                    KeyCursor iterator = this.KeyValues.GetKeyCursor();
                     bool first = true;
-                    while (iterator.nM())
+                    while (iterator.MoveNext())
                     {
-                        ColumnInfo column = (ColumnInfo)iterator.nd();
+                        ColumnInfo column = (ColumnInfo)iterator.Key();
                         string dataType = column.GetExtraInfo("other:internaldatatype");
                         string name = column.GetExtraInfo("other:internalcolumnname");
-                        if (AL.fM(name))
+                        if (AL.IsNullOrEmpty(name))
                         {
                             name = column.GetColumnName();
                         }
 
-                        if (AL.fM(dataType))
+                        if (AL.IsNullOrEmpty(dataType))
                         {
-                            dataType = EdmTypes.S(column.GetDataType());
+                            dataType = EdmTypes.FromDataType(column.GetDataType());
                         }
 
-                        if (this.KeyValues.m() > 1)
+                        if (this.KeyValues.Size() > 1)
                         {
                             if (!sortKeys)
                             {
-                                keyPath.lq((first ? "" : ",")).lq(name).lq("=").lq(ODataLiterals
-                                    .H(dataType, this.KeyValues.E(column), version, "", formatFlag, dateFormat, dateTimeFormat, dateTimeOffsetFormat, valueFormat, true));
+                                keyPath.Append((first ? "" : ",")).Append(name).Append("=").Append(ODataLiterals
+                                    .H(dataType, this.KeyValues.Get(column), version, "", formatFlag, dateFormat, dateTimeFormat, dateTimeOffsetFormat, valueFormat, true));
                             }
                             else
                             {
-                                sortedKeys[keyIndex++] = AL.ff(name) + "=" + ODataLiterals.H(dataType, this.KeyValues.E(column), version, "", formatFlag, dateFormat, dateTimeFormat, dateTimeOffsetFormat, valueFormat, true);
+                                sortedKeys[keyIndex++] = AL.EscapeUrl(name) + "=" + ODataLiterals.H(dataType, this.KeyValues.Get(column), version, "", formatFlag, dateFormat, dateTimeFormat, dateTimeOffsetFormat, valueFormat, true);
                             }
                         }
                         else
                         {
-                            keyPath.lq(ODataLiterals.H(dataType, this.KeyValues.E(column), version, "", formatFlag, dateFormat, dateTimeFormat, dateTimeOffsetFormat, valueFormat, true));
+                            keyPath.Append(ODataLiterals.H(dataType, this.KeyValues.Get(column), version, "", formatFlag, dateFormat, dateTimeFormat, dateTimeOffsetFormat, valueFormat, true));
                         }
 
                         first = false;
@@ -2733,11 +2733,11 @@ namespace ceo190K
                         Array.Sort(sortedKeys, StringComparer.Ordinal);
                         for (int index = 0; index < sortedKeys.Length; index++)
                         {
-                            keyPath.lq((index > 0 ? "," : "")).lq(sortedKeys[index]);
+                            keyPath.Append((index > 0 ? "," : "")).Append(sortedKeys[index]);
                         }
                     }
 
-                    keyPath.lq(")");
+                    keyPath.Append(")");
                 }
 
                 return keyPath.ToString();
@@ -2746,7 +2746,7 @@ namespace ceo190K
             public int KeyColumnCount = 0;
             public int MatchedKeyCount = 0;
             public TypedHashtable<ColumnInfo, string> KeyValues = new TypedHashtable<ColumnInfo, string>();
-            public eC()
+            public KeyPredicateBuilder()
             {
             }
         }

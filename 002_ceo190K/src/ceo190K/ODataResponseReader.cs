@@ -74,19 +74,19 @@ namespace ceo190K {
             this.Reference = column.GetReference();
             this.SchemaNamespace = column.GetExtraInfo("other:schemanamespace");
             this.TableName = column.GetTableName();
-            // The boolean flags go through AL.tH with false as the fallback, so each flag is false
+            // The boolean flags go through AL.ParseBool with false as the fallback, so each flag is false
             // unless the stored value converts to true.
-            this.IsEnumeration = AL.tH(column.GetExtraInfo("other:isenumeration"), false);
+            this.IsEnumeration = AL.ParseBool(column.GetExtraInfo("other:isenumeration"), false);
             this.IsKey = column.GetIsKey();
             this.IsNullable = column.GetIsNullable();
-            this.IsInternalKey = AL.tH(column.GetExtraInfo("other:internalkey"), false);
+            this.IsInternalKey = AL.ParseBool(column.GetExtraInfo("other:internalkey"), false);
             this.IsReadOnly = column.GetIsReadonly();
-            this.IsNavigation = AL.tH(column.GetExtraInfo("other:isnavigation"), false);
-            this.IsCollection = AL.tH(column.GetExtraInfo("other:iscollection"), false);
+            this.IsNavigation = AL.ParseBool(column.GetExtraInfo("other:isnavigation"), false);
+            this.IsCollection = AL.ParseBool(column.GetExtraInfo("other:iscollection"), false);
             // "required" and "ispseudocolumn" are read without the "other:" prefix that the other
             // extra-info keys carry.
-            this.IsRequired = AL.tH(column.GetExtraInfo("required"), false);
-            this.IsPseudoColumn = AL.tH(column.GetExtraInfo("ispseudocolumn"), false);
+            this.IsRequired = AL.ParseBool(column.GetExtraInfo("required"), false);
+            this.IsPseudoColumn = AL.ParseBool(column.GetExtraInfo("ispseudocolumn"), false);
         }
         /// <summary>
         /// Copies every field except Properties and ChildColumns. EnumValues is assigned by
@@ -144,7 +144,7 @@ namespace ceo190K {
     /// chosen from the content type. The readers are set up so that entries, navigation
     /// collections, etags, ids, counts and next-page links become result rows.
     /// </summary>
-    internal partial class ODataResponseReader : ODataService, IResponseReader, Vs, VA, Vu {
+    internal partial class ODataResponseReader : ODataService, IResponseReader, IRowSink, IRowReaderOwner, IRowBatchSink {
         private string fullUrl;
         /// <summary>
         /// After the first failure this field is set and every later chunk is ignored. The failure
@@ -178,7 +178,7 @@ namespace ceo190K {
             // The OData version is applied first, since ConfigureJson picks paths by version
             // through dga.
             yf(settings.nU("odataversion"));
-            this.useIdUrl = AL.tH(dfv.nU("useidurl"), useIdUrl);
+            this.useIdUrl = AL.ParseBool(dfv.nU("useidurl"), useIdUrl);
             // Every "parentid:*" setting is stored under its key with the first 9 characters
             // removed. That is the length of "parentid:", so "parentid:Orders" is stored as
             // "Orders".
@@ -186,23 +186,23 @@ namespace ceo190K {
             string key;
             foreach (string entry in parentIdKeys) {
                 key = entry;
-                parentIds.tk(StringHelpers.V(key, 9), settings.nU(key));
+                parentIds.Put(StringHelpers.Substring(key, 9), settings.nU(key));
             }
-            if (!AL.fM(dfv.nU("format"))) {
+            if (!AL.IsNullOrEmpty(dfv.nU("format"))) {
                 // The format is upper-cased so that the later comparisons with "JSON" and "XML"
                 // match whatever case the setting used.
                 dfx = dfv.nU("format").ToUpper();
             }
-            if (!AL.fM(dfv.nU("collectionformat"))) {
+            if (!AL.IsNullOrEmpty(dfv.nU("collectionformat"))) {
                 CollectionFormat = dfv.nU("collectionformat").ToLower();
             }
-            if (!AL.fM(dfv.nU("pushOnNavigation"))) {
+            if (!AL.IsNullOrEmpty(dfv.nU("pushOnNavigation"))) {
                 this.NavigationProperty = dfv.nU("pushOnNavigation");
             }
-            if (!AL.fM(dfv.nU("parentType"))) {
+            if (!AL.IsNullOrEmpty(dfv.nU("parentType"))) {
                 parentType = dfv.nU("parentType");
             }
-            if (!AL.fM(dfv.nU("navigationType"))) {
+            if (!AL.IsNullOrEmpty(dfv.nU("navigationType"))) {
                 navigationType = dfv.nU("navigationType");
             }
             // JSON is configured before XML. ConfigureJson may change parentType from a navigation
@@ -247,13 +247,13 @@ namespace ceo190K {
         /// when none was configured.
         /// </summary>
         public void ai(string contentType) {
-            if (!AL.fM(contentType) && contentType.ToLower().Contains("json")) {
+            if (!AL.IsNullOrEmpty(contentType) && contentType.ToLower().Contains("json")) {
                 this.dfx = "JSON";
                 if (this.CollectionFormat.Equals("")) {
                     this.CollectionFormat = "json";
                 }
             } else {
-                if (!AL.fM(contentType) && (contentType.Contains("xml") || contentType.Contains("atom"))) {
+                if (!AL.IsNullOrEmpty(contentType) && (contentType.Contains("xml") || contentType.Contains("atom"))) {
                     this.dfx = "XML";
                     if (this.CollectionFormat.Equals("")) {
                         this.CollectionFormat = "xml";
@@ -327,11 +327,11 @@ namespace ceo190K {
             if (this.pagingReader != null) {
                 this.pagingReader.u();
                 if (this.pagingReader.RowCount == 0) {
-                    if (AL.fM(this.pagingReader.NextLink)) {
+                    if (AL.IsNullOrEmpty(this.pagingReader.NextLink)) {
                         // With no next link, paging still continues with the marker "cdataoffset",
                         // but only when the reader reached the end of an object and a "top" limit
                         // was given.
-                        if (this.pagingReader.x() && !AL.fM(this.dfv.nU("top"))) {
+                        if (this.pagingReader.x() && !AL.IsNullOrEmpty(this.dfv.nU("top"))) {
                             this.dfv.Ul("meta:keeppaging", "cdataoffset");
                             this.dfv.qP();
                         }
@@ -346,7 +346,7 @@ namespace ceo190K {
             }
             if (this.xmlReader != null) {
                 this.xmlReader.Q();
-                if (this.xmlReader.B == 0 && !AL.fM(this.xmlReader.o)) {
+                if (this.xmlReader.B == 0 && !AL.IsNullOrEmpty(this.xmlReader.o)) {
                     this.dfv.Ul("meta:keeppaging", this.xmlReader.o);
                     this.dfv.qP();
                 }
@@ -362,23 +362,23 @@ namespace ceo190K {
             this.gg();
         }
         private void AddIdPaths(OrderedNameMap map, string path) {
-            map.j(path + "/__metadata/uri", "id");
-            map.j(path + "/__metadata/id", "id");
-            map.j(path + "/[@odata.id]", "id");
+            map.Put(path + "/__metadata/uri", "id");
+            map.Put(path + "/__metadata/id", "id");
+            map.Put(path + "/[@odata.id]", "id");
         }
         private void AddEtagPaths(OrderedNameMap map, string path) {
-            map.j(path + "/__metadata/etag", "entry:entry_etag");
-            map.j(path + "/[@odata.etag]", "entry:entry_etag");
+            map.Put(path + "/__metadata/etag", "entry:entry_etag");
+            map.Put(path + "/[@odata.etag]", "entry:entry_etag");
         }
         /// <summary>
         /// When subPaths has entries, the etag, id and collection mappings are attached to the
         /// navigated child entries and not to the parent entries.
         /// </summary>
         private void AddEntryPaths(OrderedNameMap map, SimpleList<string> repeatPaths, SimpleList<string> subPaths, OrderedNameMap collectionMap, string[] collections) {
-            SimpleList<string> paths = subPaths.f() > 0 ? subPaths : repeatPaths;
+            SimpleList<string> paths = subPaths.Size() > 0 ? subPaths : repeatPaths;
             string path;
             string name;
-            ICursor<string> enumerator = paths.C();
+            ICursor<string> enumerator = paths.GetCursor();
             try {
                 while (enumerator.MoveNext()) {
                     path = enumerator.Current;
@@ -391,7 +391,7 @@ namespace ceo190K {
                     if (collections != null) {
                         foreach (string collection in collections) {
                             name = collection;
-                            collectionMap.j(path + "/" + name, name);
+                            collectionMap.Put(path + "/" + name, name);
                         }
                     }
                 }
@@ -406,16 +406,16 @@ namespace ceo190K {
         /// content/properties, so the path differs from JSON.
         /// </summary>
         private void AddXmlCollectionPaths(SimpleList<string> repeatPaths, SimpleList<string> subPaths, OrderedNameMap collectionMap, string[] collections) {
-            SimpleList<string> paths = subPaths.f() > 0 ? subPaths : repeatPaths;
+            SimpleList<string> paths = subPaths.Size() > 0 ? subPaths : repeatPaths;
             string path, name;
-            ICursor<string> enumerator = paths.C();
+            ICursor<string> enumerator = paths.GetCursor();
             try {
                 while (enumerator.MoveNext()) {
                     path = enumerator.Current;
                     if (collections != null) {
                         foreach (string collection in collections) {
                             name = collection;
-                            collectionMap.j(path + "/content/properties/" + name, name);
+                            collectionMap.Put(path + "/content/properties/" + name, name);
                         }
                     }
                 }
@@ -431,8 +431,8 @@ namespace ceo190K {
         /// </summary>
         private void ConfigureJson(OperationContext settings) {
             string[] collections = null;
-            if (!AL.fM(settings.nU("collections"))) {
-                collections = AL.mm(settings.nU("collections"), true);
+            if (!AL.IsNullOrEmpty(settings.nU("collections"))) {
+                collections = AL.SplitCommaList(settings.nU("collections"), true);
             }
             OrderedNameMap map = new OrderedNameMap();
             OrderedNameMap collectionMap = new OrderedNameMap();
@@ -453,29 +453,29 @@ namespace ceo190K {
                 resultsPath = "/json/d/";
             }
             string entityName = "";
-            if (!AL.fM(settings.nU("xpathentityname"))) {
+            if (!AL.IsNullOrEmpty(settings.nU("xpathentityname"))) {
                 entityName = settings.nU("xpathentityname");
             }
             int subRepeatCount = dfv.ni("subrepeatXPaths");
             for (int index = 0; index < subRepeatCount; index++) {
                 subPaths.Add(dfv.Un("subrepeatXPaths", index));
             }
-            if (!AL.fM(this.NavigationProperty)) {
+            if (!AL.IsNullOrEmpty(this.NavigationProperty)) {
                 if (this.pagingReader == null) {
                     this.pagingReader = new ODataJsonReader(settings);
                 }
                 this.pagingReader.f(Vm.ahk);
-                this.pagingReader.Y(!AL.fM(CollectionFormat) ? CollectionFormat : "json");
+                this.pagingReader.Y(!AL.IsNullOrEmpty(CollectionFormat) ? CollectionFormat : "json");
                 this.pagingReader.L(false);
-                this.pagingReader.B((VA)this);
+                this.pagingReader.B((IRowReaderOwner)this);
                 // This branch runs only when NavigationProperty is set, and this check needs it
                 // unset, so the inner branch is never taken as written.
-                if (AL.fM(this.NavigationProperty)) {
+                if (AL.IsNullOrEmpty(this.NavigationProperty)) {
                     if (this.parentType.Equals("EntitySet")) {
-                        repeatPaths.Add(StringHelpers.V(resultsPath, 0, resultsPath.Length - 1));
+                        repeatPaths.Add(StringHelpers.Substring(resultsPath, 0, resultsPath.Length - 1));
                         repeatPaths.Add("/json/value" + entityName);
                     } else {
-                        repeatPaths.Add(StringHelpers.V(resultsPath, 0, resultsPath.Length - 1));
+                        repeatPaths.Add(StringHelpers.Substring(resultsPath, 0, resultsPath.Length - 1));
                         repeatPaths.Add("/json" + entityName);
                     }
                     this.AddEntryPaths(map, repeatPaths, subPaths, collectionMap, collections);
@@ -514,7 +514,7 @@ namespace ceo190K {
                             // For a singleton parent, the custom element map is prefixed with
                             // "/json/" and applied before the "/json/d/" paths are added.
                             for (int index = 0; index < settings.ni("elementmap:path"); index++) {
-                                map.j("/json/" + settings.Un("elementmap:path", index), settings.Un("elementmap:name", index));
+                                map.Put("/json/" + settings.Un("elementmap:path", index), settings.Un("elementmap:name", index));
                             }
                             this.AddEntryPaths(map, repeatPaths, subPaths, collectionMap, collections);
                             if (this.navigationType.Equals("Collection")) {
@@ -531,13 +531,13 @@ namespace ceo190K {
                 // Next-link and count paths cover each layout ("d/__next", "odata.nextLink",
                 // "@odata.nextLink" and the count variants), so paging and counts are picked up
                 // from any version's response.
-                map.j("/json/d/[@odata.etag]", "entry_etag");
-                map.j("/json/d/__next", "meta:nextpage");
-                map.j("/json/[odata.nextLink]", "meta:nextpage");
-                map.j("/json/[@odata.nextLink]", "meta:nextpage");
-                map.j("/json/d/__count", "odata:count");
-                map.j("/json/[odata.count]", "odata:count");
-                map.j("/json/[@odata.count]", "odata:count");
+                map.Put("/json/d/[@odata.etag]", "entry_etag");
+                map.Put("/json/d/__next", "meta:nextpage");
+                map.Put("/json/[odata.nextLink]", "meta:nextpage");
+                map.Put("/json/[@odata.nextLink]", "meta:nextpage");
+                map.Put("/json/d/__count", "odata:count");
+                map.Put("/json/[odata.count]", "odata:count");
+                map.Put("/json/[@odata.count]", "odata:count");
                 this.pagingReader.Q(subPaths);
                 this.pagingReader.j(collectionMap);
                 this.pagingReader.C(true);
@@ -570,29 +570,29 @@ namespace ceo190K {
                     }
                 }
                 this.AddEntryPaths(map, repeatPaths, subPaths, collectionMap, collections);
-                map.j("/json/d/[@odata.etag]", "entry_etag");
-                map.j("/json/d/__next", "meta:nextpage");
-                map.j("/json/[odata.nextLink]", "meta:nextpage");
-                map.j("/json/[@odata.nextLink]", "meta:nextpage");
-                map.j("/json/d/__count", "odata:count");
-                map.j("/json/[odata.count]", "odata:count");
-                map.j("/json/[@odata.count]", "odata:count");
+                map.Put("/json/d/[@odata.etag]", "entry_etag");
+                map.Put("/json/d/__next", "meta:nextpage");
+                map.Put("/json/[odata.nextLink]", "meta:nextpage");
+                map.Put("/json/[@odata.nextLink]", "meta:nextpage");
+                map.Put("/json/d/__count", "odata:count");
+                map.Put("/json/[odata.count]", "odata:count");
+                map.Put("/json/[@odata.count]", "odata:count");
                 // Outside navigation mode, collection mappings are merged into the main map, since
                 // jsonReader takes only one map.
-                KeyCursor iterator = collectionMap.N();
-                while (iterator.nM()) {
-                    string path = (string)iterator.nd();
-                    map.j(path, collectionMap.p(path));
+                KeyCursor iterator = collectionMap.GetKeyCursor();
+                while (iterator.MoveNext()) {
+                    string path = (string)iterator.Key();
+                    map.Put(path, collectionMap.Get(path));
                 }
                 for (int index = 0; index < settings.ni("elementmap:path"); index++) {
-                    map.j("/json/" + settings.Un("elementmap:path", index), settings.Un("elementmap:name", index));
+                    map.Put("/json/" + settings.Un("elementmap:path", index), settings.Un("elementmap:name", index));
                 }
                 // The repeat-name element map is built only when "setrepeatnameelementmap"
                 // converts to true.
-                if (AL.tH(dfv.nU("setrepeatnameelementmap"), false)) {
+                if (AL.ParseBool(dfv.nU("setrepeatnameelementmap"), false)) {
                     OrderedNameMap repeatNameMap = new OrderedNameMap();
                     for (int index = 0; index < settings.ni("repeatnameelementmap:path"); index++) {
-                        repeatNameMap.j("/json/" + settings.Un("repeatnameelementmap:path", index), settings.Un("repeatnameelementmap:name", index));
+                        repeatNameMap.Put("/json/" + settings.Un("repeatnameelementmap:path", index), settings.Un("repeatnameelementmap:name", index));
                     }
                     this.jsonReader.K(repeatNameMap);
                 }
@@ -607,7 +607,7 @@ namespace ceo190K {
         private static void AddRenamePaths(OperationContext settings, string prefix, OrderedNameMap map) {
             if (settings.ni("renamepath") > 0) {
                 for (int index = 0; index < settings.ni("renamepath"); index++) {
-                    map.j(prefix + settings.Un("renamepath", index), settings.Un("rename", index));
+                    map.Put(prefix + settings.Un("renamepath", index), settings.Un("rename", index));
                 }
             }
         }
@@ -617,29 +617,29 @@ namespace ceo190K {
         /// </summary>
         private void ConfigureXml(OperationContext settings) {
             this.xmlReader = new ResponseXmlRowReader(settings);
-            this.xmlReader.T(!AL.fM(CollectionFormat) ? CollectionFormat : "xml");
+            this.xmlReader.T(!AL.IsNullOrEmpty(CollectionFormat) ? CollectionFormat : "xml");
             this.xmlReader.A(true);
             this.xmlReader.K(false);
             this.xmlReader.Z(this);
             this.xmlReader.I(false);
             string[] collections = null;
-            if (!AL.fM(settings.nU("collections"))) {
-                collections = AL.mm(settings.nU("collections"), true);
+            if (!AL.IsNullOrEmpty(settings.nU("collections"))) {
+                collections = AL.SplitCommaList(settings.nU("collections"), true);
             }
             OrderedNameMap map = new OrderedNameMap();
             OrderedNameMap collectionMap = new OrderedNameMap();
             SimpleList<string> repeatPaths = new SimpleList<string>();
             SimpleList<string> subPaths = new SimpleList<string>();
             // Feed-level links are captured as link_rel and link_href columns.
-            map.j("/feed/link@rel", "link_rel");
-            map.j("/feed/link@href", "link_href");
-            if (!AL.fM(settings.nU("repeatpath"))) {
+            map.Put("/feed/link@rel", "link_rel");
+            map.Put("/feed/link@href", "link_href");
+            if (!AL.IsNullOrEmpty(settings.nU("repeatpath"))) {
                 repeatPaths.Add(settings.nU("repeatpath"));
             } else {
                 // Navigation children are read from inline feeds or entries nested under a link
                 // element of the parent entry. A collection navigation nests a feed, a single
                 // navigation nests an entry.
-                if (!AL.fM(this.NavigationProperty)) {
+                if (!AL.IsNullOrEmpty(this.NavigationProperty)) {
                     if (this.parentType.Equals("EntitySet")) {
                         if (this.navigationType.Equals("Collection")) {
                             subPaths.Add("/feed/entry/link/inline/feed/entry");
@@ -697,10 +697,10 @@ namespace ceo190K {
             this.AddXmlCollectionPaths(repeatPaths, subPaths, collectionMap, collections);
             // Count may appear at the feed, inline or root level, so every location maps to
             // odata:count.
-            map.j("/feed/count", "odata:count");
-            map.j("/inline/count", "odata:count");
-            map.j("/inline/feed/count", "odata:count");
-            map.j("/count", "odata:count");
+            map.Put("/feed/count", "odata:count");
+            map.Put("/inline/count", "odata:count");
+            map.Put("/inline/feed/count", "odata:count");
+            map.Put("/count", "odata:count");
             this.xmlReader.S(collectionMap);
             this.xmlReader.G(subPaths);
             this.xmlReader.R(map, repeatPaths, true);
@@ -726,29 +726,29 @@ namespace ceo190K {
                 // new column's position so the url lines up with it. For example, with 3 columns
                 // before it, fullurl gets index 3 and the list is padded to 3 entries first.
                 if (!columns.ContainsKey("fullurl")) {
-                    columns.j("fullurl", columns.o());
-                    while (values.u() < columns.o() - 1) {
+                    columns.Put("fullurl", columns.Size());
+                    while (values.Size() < columns.Size() - 1) {
                         values.Add(null);
                     }
                     values.Add(fullUrl);
                 }
-                KeyCursor iterator = headers.N();
-                while (iterator.nM()) {
+                KeyCursor iterator = headers.GetKeyCursor();
+                while (iterator.MoveNext()) {
                     // Header rows start at index 1. The cookie row takes the index after the last
                     // header.
                     index++;
-                    string name = (string)iterator.nd();
+                    string name = (string)iterator.Key();
                     settings.qX().ch("odata:header_name", name, index);
-                    settings.qX().ch("odata:header_value", (string)headers.p(name), index);
+                    settings.qX().ch("odata:header_value", (string)headers.Get(name), index);
                 }
             }
             if (cookies != null) {
                 TextBuilder builder = new TextBuilder();
-                KeyCursor iterator = cookies.N();
-                while (iterator.nM()) {
-                    string name = (string)iterator.nd();
+                KeyCursor iterator = cookies.GetKeyCursor();
+                while (iterator.MoveNext()) {
+                    string name = (string)iterator.Key();
                     // Cookies are joined as "name=value" pairs separated by "; ".
-                    builder.lq((builder.T() > 0 ? "; " : "")).lq(name).lq("=").lq(cookies.p(name));
+                    builder.Append((builder.Length() > 0 ? "; " : "")).Append(name).Append("=").Append(cookies.Get(name));
                 }
                 index++;
                 settings.qX().ch("odata:header_name", "cookies", index);
@@ -766,25 +766,25 @@ namespace ceo190K {
         private TypedHashtable<string, string> translations = null;
         protected internal ODataResources() {
             translations = new TypedHashtable<string, string>();
-            translations.tk("Invalid parameter. Use the syntax paramname=value.", "無効なパラメーターです。構文paramname=valueを使用してください。");
-            translations.tk("An error occurred while reading the metadata. There is a mismatch in the number of ReferentialConstraint properties for the table.", "メタデータの読み取り中にエラーが発生しました。テーブルのReferentialConstraintプロパティの数に不一致があります。");
-            translations.tk("Unable to find the table {0}.", "テーブル{0}が見つかりません。");
-            translations.tk("The Complex Type is invalid.", "複合型は無効です。");
-            translations.tk("The type {0} is not a recognized type. Available types are listed on http://docs.oasis-open.org/odata/odata/v4.0/errata02/os/complete/part3-csdl/odata-v4.0-errata02-os-part3-csdl-complete.html#_Toc406397943", "型{0}は、認められた型ではありません。使用できる型は、http://msdn.microsoft.com/en-us/library/gg309461.aspxにリストされています。");
-            translations.tk("Unable to determine the name of the temporary table used to perform the bulk operation.", "一括操作の実行に使用する一時テーブルの名前を特定できません。");
-            translations.tk("Unable to find a table that matches {0}.", "{0}と一致するテーブルが見つかりません。");
-            translations.tk("The Id specified in the NavigateFromUrl was invalid. This value must match the Id of an entity in the OData source.", "NavigateFromUrlに指定されたIDは無効でした。この値は、ODataソースにあるエンティティのIDと一致している必要があります。");
-            translations.tk("Unable to find a relationship between the {0} table and the supplied data URL. Select data from a related table or remove the data URL from the connection.", "{0}テーブルと提供されたデータURLとの関係が見つかりません。関連するテーブルからデータを選択するか、接続からデータURLを削除してください。");
-            translations.tk("{0} cannot be joined to {1}. There is no navigation property in the OData structure that navigates from {0} to {1}.", "{0}を{1}に結合できません。{0}から{1}に移動するOData構造体にNavigationプロパティがありません。");
-            translations.tk("Unable to perform the requested join. There are too many child tables of {0} with a one-to-many relationship.", "要求された結合を実行できません。1対多の関係を持つ{0}の子テーブルが多すぎます。");
-            translations.tk("The function {0} has too many inputs. Input a maximum of {1} inputs.", "関数{0}の入力が多すぎます。入力は最大{1}個です。");
-            translations.tk("The function {0} is not a recognized OData function.", "関数{0}は、認められたOData関数ではありません。");
-            translations.tk("The format of the name '{0}' is incorrect. Column references in join queries should be of the form [Schema].(Table|Alias).ColumnName.", "名前'{0}'の形式が正しくありません。Joinクエリーの列参照は、[Schema].(Table|Alias).ColumnNameの形式でなければなりません。");
-            translations.tk("Unrecognized response from the server.", "サーバーから認識できない応答がありました。");
-            translations.tk("The server did not return any tables.", "サーバーはテーブルを返しませんでした。");
-            translations.tk("The OAuthRequestTokenURL must be specified when using OAuth version 1.0.", "OAuthバージョン1.0を使用する場合は、OAuthRequestTokenURLを指定する必要があります。");
-            translations.tk("The OAuthAccessTokenURL must be specified.", "OAuthAccessTokenURLを指定する必要があります。");
-            translations.tk("The OAuthClientId and OAuthClientSecret values must be specified.", "OAuthClientIdとOAuthClientSecretの値を指定する必要があります。");
+            translations.Put("Invalid parameter. Use the syntax paramname=value.", "無効なパラメーターです。構文paramname=valueを使用してください。");
+            translations.Put("An error occurred while reading the metadata. There is a mismatch in the number of ReferentialConstraint properties for the table.", "メタデータの読み取り中にエラーが発生しました。テーブルのReferentialConstraintプロパティの数に不一致があります。");
+            translations.Put("Unable to find the table {0}.", "テーブル{0}が見つかりません。");
+            translations.Put("The Complex Type is invalid.", "複合型は無効です。");
+            translations.Put("The type {0} is not a recognized type. Available types are listed on http://docs.oasis-open.org/odata/odata/v4.0/errata02/os/complete/part3-csdl/odata-v4.0-errata02-os-part3-csdl-complete.html#_Toc406397943", "型{0}は、認められた型ではありません。使用できる型は、http://msdn.microsoft.com/en-us/library/gg309461.aspxにリストされています。");
+            translations.Put("Unable to determine the name of the temporary table used to perform the bulk operation.", "一括操作の実行に使用する一時テーブルの名前を特定できません。");
+            translations.Put("Unable to find a table that matches {0}.", "{0}と一致するテーブルが見つかりません。");
+            translations.Put("The Id specified in the NavigateFromUrl was invalid. This value must match the Id of an entity in the OData source.", "NavigateFromUrlに指定されたIDは無効でした。この値は、ODataソースにあるエンティティのIDと一致している必要があります。");
+            translations.Put("Unable to find a relationship between the {0} table and the supplied data URL. Select data from a related table or remove the data URL from the connection.", "{0}テーブルと提供されたデータURLとの関係が見つかりません。関連するテーブルからデータを選択するか、接続からデータURLを削除してください。");
+            translations.Put("{0} cannot be joined to {1}. There is no navigation property in the OData structure that navigates from {0} to {1}.", "{0}を{1}に結合できません。{0}から{1}に移動するOData構造体にNavigationプロパティがありません。");
+            translations.Put("Unable to perform the requested join. There are too many child tables of {0} with a one-to-many relationship.", "要求された結合を実行できません。1対多の関係を持つ{0}の子テーブルが多すぎます。");
+            translations.Put("The function {0} has too many inputs. Input a maximum of {1} inputs.", "関数{0}の入力が多すぎます。入力は最大{1}個です。");
+            translations.Put("The function {0} is not a recognized OData function.", "関数{0}は、認められたOData関数ではありません。");
+            translations.Put("The format of the name '{0}' is incorrect. Column references in join queries should be of the form [Schema].(Table|Alias).ColumnName.", "名前'{0}'の形式が正しくありません。Joinクエリーの列参照は、[Schema].(Table|Alias).ColumnNameの形式でなければなりません。");
+            translations.Put("Unrecognized response from the server.", "サーバーから認識できない応答がありました。");
+            translations.Put("The server did not return any tables.", "サーバーはテーブルを返しませんでした。");
+            translations.Put("The OAuthRequestTokenURL must be specified when using OAuth version 1.0.", "OAuthバージョン1.0を使用する場合は、OAuthRequestTokenURLを指定する必要があります。");
+            translations.Put("The OAuthAccessTokenURL must be specified.", "OAuthAccessTokenURLを指定する必要があります。");
+            translations.Put("The OAuthClientId and OAuthClientSecret values must be specified.", "OAuthClientIdとOAuthClientSecretの値を指定する必要があります。");
         }
         /// <summary>
         /// A message is translated only for the MessageLanguage.asi language and only when a translation exists.
@@ -793,8 +793,8 @@ namespace ceo190K {
         public string v(string language, string message) {
             string text = message;
             if (language.Equals(MessageLanguage.asi)) {
-                string translated = this.translations.E(message);
-                if (!AL.fM(translated)) {
+                string translated = this.translations.Get(message);
+                if (!AL.IsNullOrEmpty(translated)) {
                     text = translated;
                 }
             }
@@ -825,19 +825,19 @@ namespace ceo190K {
         /// the value sits at the new column's position.
         /// </summary>
         public void u() {
-            if (((nextPageBuilder.T() > 0 || NextLink != null) && ail.u() > 0)) {
-                nextPageBuilder.lq((nextPageBuilder.T() > 0 && NextLink != null ? "|" + NextLink : NextLink != null ? NextLink : ""));
-                int count = ((ObjectList)ail.x()).u();
-                while (count < aik.o()) {
-                    ((ObjectList)ail.x()).Add(null);
+            if (((nextPageBuilder.Length() > 0 || NextLink != null) && ail.Size() > 0)) {
+                nextPageBuilder.Append((nextPageBuilder.Length() > 0 && NextLink != null ? "|" + NextLink : NextLink != null ? NextLink : ""));
+                int count = ((ObjectList)ail.Last()).Size();
+                while (count < aik.Size()) {
+                    ((ObjectList)ail.Last()).Add(null);
                     count++;
                 }
-                aik.j("meta:nextpage", aik.o());
-                ((ObjectList)ail.x()).Add(nextPageBuilder.ToString());
+                aik.Put("meta:nextpage", aik.Size());
+                ((ObjectList)ail.Last()).Add(nextPageBuilder.ToString());
             }
             // The row count is taken before the base reader is finished, so gg can tell whether
             // the page was empty.
-            RowCount = ail.u();
+            RowCount = ail.Size();
             this.A();
         }
         public void g(string name) {
@@ -849,7 +849,7 @@ namespace ceo190K {
                 if ((path.Equals("/json/d/__next") || path.Equals("/json/odata.nextLink") || path.Equals("/json/@odata.nextLink"))) {
                     this.NextLink = base.u.ToString();
                 } else {
-                    nextPageBuilder.lq((nextPageBuilder.T() > 0 ? "|" : "rabbithole=")).lq(base.u.ToString());
+                    nextPageBuilder.Append((nextPageBuilder.Length() > 0 ? "|" : "rabbithole=")).Append(base.u.ToString());
                 }
             }
             // Records that the end of an object was seen. gg uses this to decide whether empty

@@ -35,20 +35,20 @@ namespace ceo190K {
                     dfv = options;
                     
                     //Use Custom Date Format if Specified
-                    if (!AL.fM(dfv.nU("DateTimeFormat"))) {
+                    if (!AL.IsNullOrEmpty(dfv.nU("DateTimeFormat"))) {
                         dfy = dfv.nU("DateTimeFormat");
                     }
-                    if (!AL.fM(dfv.nU("DateFormat"))) {
+                    if (!AL.IsNullOrEmpty(dfv.nU("DateFormat"))) {
                         e = dfv.nU("DateFormat");
                     }
-                    if (!AL.fM(dfv.nU("DateTimeOffsetFormat"))) {
+                    if (!AL.IsNullOrEmpty(dfv.nU("DateTimeOffsetFormat"))) {
                         dfz = dfv.nU("DateTimeOffsetFormat");
                     }
-                    if (!AL.fM(dfv.nU("ConvertToTimezone"))) {
+                    if (!AL.IsNullOrEmpty(dfv.nU("ConvertToTimezone"))) {
                         P = dfv.nU("ConvertToTimezone");
                     }
-                    if (!AL.fM(dfv.nU("useidurl"))) {
-                        dgc = AL.tH(dfv.nU("useidurl"), dgc);
+                    if (!AL.IsNullOrEmpty(dfv.nU("useidurl"))) {
+                        dgc = AL.ParseBool(dfv.nU("useidurl"), dgc);
                     }
                 }
                 public void m(string url, string mode, string method) {
@@ -56,7 +56,7 @@ namespace ceo190K {
 
                     HttpRequestSettings request = new HttpRequestSettings(dfv.qa());
 
-                    if(AL.fM(method)) {
+                    if(AL.IsNullOrEmpty(method)) {
                         method = "GET";
                     }else{
                         method = method.ToUpper();
@@ -65,7 +65,7 @@ namespace ceo190K {
                     string count = dfv.nU("count");
 
                     if(mode.Equals("search") || mode.Equals("id") || mode.Equals("entityhref")) {
-                        if(!AL.fM(J)) {
+                        if(!AL.IsNullOrEmpty(J)) {
                             url = T(J,mode);
                         }else{
                             url = T(url,mode);
@@ -75,7 +75,7 @@ namespace ceo190K {
                     }
 
                     ODataResponseReader reader = new ODataResponseReader(dfv);
-                    if(AL.fM(J) && !AL.fM(dfv.nU("baseurl"))) {
+                    if(AL.IsNullOrEmpty(J) && !AL.IsNullOrEmpty(dfv.nU("baseurl"))) {
                         J = dfv.nU("baseurl");
                     }
                     if(!J.EndsWith("/")) {
@@ -88,22 +88,22 @@ namespace ceo190K {
                     if("Singleton".Equals(dfv.nU("kind"))) {
                         reader.Y = true;
                     }
-                    if(!AL.fM(dfv.nU("collectionformat"))) {
+                    if(!AL.IsNullOrEmpty(dfv.nU("collectionformat"))) {
                         reader.dgq = dfv.nU("collectionformat").ToLower();
                     }
-                    if(!AL.fM(dfv.nU("pushOnNavigation"))) {
+                    if(!AL.IsNullOrEmpty(dfv.nU("pushOnNavigation"))) {
                         reader.f = dfv.nU("pushOnNavigation");
                     }
-                    if(AL.fM(count) || !count.ToLower().Equals("countonly")) {
+                    if(AL.IsNullOrEmpty(count) || !count.ToLower().Equals("countonly")) {
                         AddAcceptHeader(request);
                     }
 
                     AddVersionHeaders(request);
 
-                    url = AL.Oy(url,"&apos;","'");
+                    url = AL.Replace(url,"&apos;","'");
 
                     string postData = dfv.nU("postdata");
-                    if(AL.fM(postData)) {
+                    if(AL.IsNullOrEmpty(postData)) {
                         postData = "";
                     }
 
@@ -120,7 +120,7 @@ namespace ceo190K {
                     }
                     byte[] body = response.g;
 
-                    if(!AL.fM(count) && count.ToLower().Equals("countonly")) {
+                    if(!AL.IsNullOrEmpty(count) && count.ToLower().Equals("countonly")) {
                         int offset = 0;
                         if(response.g.Length >= 3) {
                             if(body [ 0 ] == utf8Bom [ 0 ] && body [ 1 ] == utf8Bom [ 1 ] && body [ 2 ] == utf8Bom [ 2 ] ) {
@@ -128,7 +128,7 @@ namespace ceo190K {
                             }
                         } 
                         dfv.qX().nv(true);
-                        dfv.qX().yh("count", AL.Oq(body,offset,body.Length - offset));
+                        dfv.qX().yh("count", AL.Utf8Text(body,offset,body.Length - offset));
                         dfv.qP();
                     }
                 }
@@ -147,14 +147,14 @@ namespace ceo190K {
                     parser.yG(dfx);
                     parser.Y(option);
 
-                    if(!AL.fM(dfv.nU("_metadatafile"))) {
+                    if(!AL.IsNullOrEmpty(dfv.nU("_metadatafile"))) {
                         parser.ac(dfv.nU("_metadatafile"));
                         parser.gM();
                     }else{
                         string url = "";
-                        if(!AL.fM(dfv.nU("_odataserviceurl"))) {
+                        if(!AL.IsNullOrEmpty(dfv.nU("_odataserviceurl"))) {
                             url = T(dfv.nU("_odataserviceurl"),"metadata");
-                        }else if(!AL.fM(J)) {
+                        }else if(!AL.IsNullOrEmpty(J)) {
                             url = T(J,"metadata");
                         }else{
                             url = T(dfv.nU("url"),"metadata");
@@ -182,27 +182,27 @@ namespace ceo190K {
                     HttpRequestSettings request = new HttpRequestSettings(dfv.qa());
 
                     string serviceUrl = "";
-                    if(!AL.fM(dfv.nU("_odataserviceurl"))) {
+                    if(!AL.IsNullOrEmpty(dfv.nU("_odataserviceurl"))) {
                         serviceUrl = dfv.nU("_odataserviceurl");
-                    }else if(!AL.fM(J)) {
+                    }else if(!AL.IsNullOrEmpty(J)) {
                         serviceUrl = ValidateUrl(J);
                     }else{
                         serviceUrl = ValidateUrl(dfv.nU("url"));
                     }
 
-                    if(AL.fM(J)) {
+                    if(AL.IsNullOrEmpty(J)) {
                         J = serviceUrl;
                     }
 
                     if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
                         request.A("accept","application/atom+xml,application/atomsvc+xml,application/xml");
                     }else if(dfx.Equals("JSON")) {
-                        request.Cy().j("accept","application/json");
+                        request.Cy().Put("accept","application/json");
                     }
 
                     AddVersionHeaders(request);
 
-                    bool allowResourceUrl = AL.tH(dfv.nU("allowresourceurl"), false);
+                    bool allowResourceUrl = AL.ParseBool(dfv.nU("allowresourceurl"), false);
 
                     TablesFeedReader parser = new TablesFeedReader(dfv);
                     parser.G(option);
@@ -212,7 +212,7 @@ namespace ceo190K {
                         parser.J = parser.J + "/";
                     }
 
-                    if(!AL.fM(dfv.nU("customurlparams"))) {
+                    if(!AL.IsNullOrEmpty(dfv.nU("customurlparams"))) {
                         serviceUrl = serviceUrl + "?" + dfv.nU("customurlparams");
                     }
                     SendRequest(serviceUrl,"",request,parser,"GET",false,"");
@@ -223,7 +223,7 @@ namespace ceo190K {
                         if(isResource) {
                             parser.Y(parser.I(),parser.dfx);
                             parser.gM();
-                            serviceUrl = StringHelpers.V(serviceUrl,0,serviceUrl.LastIndexOf('/') + 1);
+                            serviceUrl = StringHelpers.Substring(serviceUrl,0,serviceUrl.LastIndexOf('/') + 1);
                             try{
                                 parser.J = serviceUrl;
                                 if(!parser.J.EndsWith("/")) {
@@ -247,13 +247,13 @@ namespace ceo190K {
                     if(dfx.Equals("")) {
                         dfx = "XML";
                     }
-                    if(AL.fM(method)) {
+                    if(AL.IsNullOrEmpty(method)) {
                         method = "POST";
                     }else{
                         method = method.ToUpper();
                     }
                     string url = "";
-                    if(!AL.fM(J)) {
+                    if(!AL.IsNullOrEmpty(J)) {
                         url = T(J,"insert");
                     }else{
                         url = T(dfv.nU("url"),"insert");
@@ -277,17 +277,17 @@ namespace ceo190K {
                         request.xi("application/json");
                     }
 
-                    if(AL.fM(postData)) {
+                    if(AL.IsNullOrEmpty(postData)) {
                         if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
                             postData = ODataLiterals.Y("",link,"",dfv.nU("schemanamespace") , dfv.nU("entityname") , this.u, dga, e, dfy, dfz, this.P, "insert");
                         }else{
-                            postData = ODataLiterals.Y("",link,"",dfv.nU("schemanamespace") , dfv.nU("entityname") , this.u, dga, e, dfy, dfz, AL.tH(dfv.nU("excludeType"), false), this.P, "insert");
+                            postData = ODataLiterals.Y("",link,"",dfv.nU("schemanamespace") , dfv.nU("entityname") , this.u, dga, e, dfy, dfz, AL.ParseBool(dfv.nU("excludeType"), false), this.P, "insert");
                         }
                     }
 
                     ODataResponseReader reader = new ODataResponseReader(dfv);
                     reader.dgp = true;
-                    if(!AL.fM(dfv.nU("collectionformat"))) {
+                    if(!AL.IsNullOrEmpty(dfv.nU("collectionformat"))) {
                         reader.dgq = dfv.nU("collectionformat").ToLower();
                     }
                     
@@ -302,12 +302,12 @@ namespace ceo190K {
                     }
                     HttpExchange http = response.L;
                     if(http.F().ContainsKey("etag")) {
-                        dfv.Ul("entry:entry_etag",(string)http.F().p("etag"));
+                        dfv.Ul("entry:entry_etag",(string)http.F().Get("etag"));
                     }
 
                     if(http.W() == 204) {
                         if(http.F().ContainsKey("odata-entityid")) {
-                            dfv.Ul("id",(string)http.F().p("odata-entityid"));
+                            dfv.Ul("id",(string)http.F().Get("odata-entityid"));
                         }
                         dfv.qP();
                     }
@@ -320,7 +320,7 @@ namespace ceo190K {
                         dfx = "XML";
                     }
 
-                    if(AL.fM(method)) {
+                    if(AL.IsNullOrEmpty(method)) {
                         if(dga >= 3) {
                             method = "PATCH";
                         }else{
@@ -331,13 +331,13 @@ namespace ceo190K {
                     }
 
                     string url = "";
-                    if(!AL.fM(dfv.nU("id"))) {
+                    if(!AL.IsNullOrEmpty(dfv.nU("id"))) {
                         url = ValidateUrl(dfv.nU("id"));
                     }else{
                         throw new WrappedOperationException("You must specify the id in order to perform an update operation.");
                     }
 
-                    if(!AL.fM(dfv.nU("customurlparams"))) {
+                    if(!AL.IsNullOrEmpty(dfv.nU("customurlparams"))) {
                         url = url + "?" + dfv.nU("customurlparams");
                     }
                     this.AddRequestDigest(request,url);
@@ -352,11 +352,11 @@ namespace ceo190K {
                     }
 
                     bool useEtags = true;
-                    if(!AL.fM(dfv.nU("useetags"))) {
-                        useEtags = YesNoSetting.E(dfv.nU("useetags"));
+                    if(!AL.IsNullOrEmpty(dfv.nU("useetags"))) {
+                        useEtags = YesNoSetting.Parse(dfv.nU("useetags"));
                     }
                     if(useEtags) {
-                        if(!AL.fM(dfv.nU("etag"))) {
+                        if(!AL.IsNullOrEmpty(dfv.nU("etag"))) {
                             request.A("If-Match",dfv.nU("etag"));
                         }else{
                             request.A("If-Match","*");
@@ -377,11 +377,11 @@ namespace ceo190K {
                     }else{
                         request.xi("application/json");
                     }
-                    if(AL.fM(postData)) {
+                    if(AL.IsNullOrEmpty(postData)) {
                         if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
                             postData = ODataLiterals.Y(url,link,"",dfv.nU("schemanamespace") , dfv.nU("entityname") , this.u, dga, e, dfy, dfz, this.P, "update");
                         }else{
-                            postData = ODataLiterals.Y("",link,"",dfv.nU("schemanamespace") , dfv.nU("entityname") , this.u, dga, e, dfy, dfz, AL.tH(dfv.nU("excludeType"), false), this.P, "insert");
+                            postData = ODataLiterals.Y("",link,"",dfv.nU("schemanamespace") , dfv.nU("entityname") , this.u, dga, e, dfy, dfz, AL.ParseBool(dfv.nU("excludeType"), false), this.P, "insert");
                         }
                     }
 
@@ -400,18 +400,18 @@ namespace ceo190K {
                     HttpRequestSettings request = new HttpRequestSettings(dfv.qa());
 
                     string url = "";
-                    if(AL.fM(method)) {
+                    if(AL.IsNullOrEmpty(method)) {
                         method = "DELETE";
                     }else{
                         method = method.ToUpper();
                     }
-                    if(!AL.fM(dfv.nU("id"))) {
+                    if(!AL.IsNullOrEmpty(dfv.nU("id"))) {
                         url = ValidateUrl(dfv.nU("id"));
                     }else{
                         throw new WrappedOperationException("You must specify the id in order to perform a delete operation.");
                     }
 
-                    if(!AL.fM(dfv.nU("customurlparams"))) {
+                    if(!AL.IsNullOrEmpty(dfv.nU("customurlparams"))) {
                         url = url + "?" + dfv.nU("customurlparams");
                     }
 
@@ -420,11 +420,11 @@ namespace ceo190K {
                     AddVersionHeaders(request);
 
                     bool useEtags = true;
-                    if(!AL.fM(dfv.nU("useetags"))) {
-                        useEtags = YesNoSetting.E(dfv.nU("useetags"));
+                    if(!AL.IsNullOrEmpty(dfv.nU("useetags"))) {
+                        useEtags = YesNoSetting.Parse(dfv.nU("useetags"));
                     }
                     if(useEtags) {
-                        if(!AL.fM(dfv.nU("etag"))) {
+                        if(!AL.IsNullOrEmpty(dfv.nU("etag"))) {
                             request.A("If-Match",dfv.nU("etag"));
                         }else{
                             request.A("If-Match","*");
@@ -444,19 +444,19 @@ namespace ceo190K {
                     HttpRequestSettings request = new HttpRequestSettings(dfv.qa());
 
                     string url = "";
-                    if(!AL.fM(J)) {
+                    if(!AL.IsNullOrEmpty(J)) {
                         url = J + (J.EndsWith("/") ? "" : "/") + "$batch";
                     }else{
                         url = dfv.nU("url") + (dfv.nU("url").EndsWith("/") ? "" : "/") + "$batch";
                     }
 
-                    if(!AL.fM(dfv.nU("customurlparams"))) {
+                    if(!AL.IsNullOrEmpty(dfv.nU("customurlparams"))) {
                         url = url + "?" + dfv.nU("customurlparams");
                     }
 
                     bool continueOnError = false;
-                    if(!AL.fM(dfv.nU("continueonerror"))) {
-                        continueOnError = AL.tH(dfv.nU("continueonerror"),false);
+                    if(!AL.IsNullOrEmpty(dfv.nU("continueonerror"))) {
+                        continueOnError = AL.ParseBool(dfv.nU("continueonerror"),false);
                     }
 
                     AddVersionHeaders(request);
@@ -473,15 +473,15 @@ namespace ceo190K {
                     SentRequest response = SendRequest(url,postData,request,null,"POST",true,"");
                     string body = response.F;
                     MultipartParts parts = new MultipartParts();
-                    parts.m(body);
-                    parts.T();
+                    parts.SetBody(body);
+                    parts.Split();
 
                     string format = "";
                     ObjectList contents = new ObjectList();
 
-                    for(int index = 0; index < parts.p(); index++) {
-                        string part = AL.QX(parts.T(index));
-                        string[] lines = AL.mA(part,"\r\n");
+                    for(int index = 0; index < parts.Count(); index++) {
+                        string part = AL.TrimLineBreaks(parts.GetPart(index));
+                        string[] lines = AL.Split(part,"\r\n");
                         for(int line = 0; line < lines.Length; line++) {
                             if (format.Equals("") &&  lines[line].ToLower().StartsWith("content-type:")) {
                                 if(lines[line].IndexOf("atom") > 0 || lines[line].IndexOf("xml") > 0){
@@ -493,22 +493,22 @@ namespace ceo190K {
                             }
                         }
                         if(part.IndexOf("\r\n\r\n") > -1) {
-                            contents.Add(StringHelpers.V(part,part.IndexOf("\r\n\r\n") + 2));
+                            contents.Add(StringHelpers.Substring(part,part.IndexOf("\r\n\r\n") + 2));
                         }
                     }
 
-                    for(int index = 0; index < contents.u(); index++) {
+                    for(int index = 0; index < contents.Size(); index++) {
                         ODataResponseReader reader = new ODataResponseReader(dfv);
                         reader.yG(format);
-                        string content = (string)contents.m(index);
-                        string error = ResponseErrors.l(content,format,"","", AL.Qb(ODataErrorPaths.r), AL.Qb(ODataErrorPaths.g), null);
+                        string content = (string)contents.Get(index);
+                        string error = ResponseErrors.l(content,format,"","", AL.JoinPaths(ODataErrorPaths.r), AL.JoinPaths(ODataErrorPaths.g), null);
 
-                        if(!AL.fM(error) && continueOnError) {
+                        if(!AL.IsNullOrEmpty(error) && continueOnError) {
                             dfv.Ul("error_message",error);
                             dfv.qP();
-                        } else if (!AL.fM(error)) {
+                        } else if (!AL.IsNullOrEmpty(error)) {
                             throw new WrappedOperationException(error);
-                        } else if (AL.fM(content) || content.Equals("\r\n")) {
+                        } else if (AL.IsNullOrEmpty(content) || content.Equals("\r\n")) {
                             dfv.Ul("success", "true");
                             dfv.qP();
                         } else {
@@ -527,10 +527,10 @@ namespace ceo190K {
 
                     AddVersionHeaders(request);
 
-                    url = AL.Oy(url,"&apos;","'");
+                    url = AL.Replace(url,"&apos;","'");
 
                     string postData = dfv.nU("postdata");
-                    if(AL.fM(postData)) {
+                    if(AL.IsNullOrEmpty(postData)) {
                         postData = "";
                     }
 
@@ -561,10 +561,10 @@ namespace ceo190K {
                         JsonRowReader jsonReader = new JsonRowReader(dfv);
                         repeatPaths.Add("/json");
                         repeatPaths.Add("/json/value");
-                        columns.j("/json/url","uri");
-                        columns.j("/json/value/url","uri");
-                        columns.j("/json/[@odata.id]","uri");
-                        columns.j("/json/value/[@odata.id]","uri");
+                        columns.Put("/json/url","uri");
+                        columns.Put("/json/value/url","uri");
+                        columns.Put("/json/[@odata.id]","uri");
+                        columns.Put("/json/value/[@odata.id]","uri");
 
                         jsonReader.V(false);
                         jsonReader.ch(columns);
@@ -579,10 +579,10 @@ namespace ceo190K {
                         repeatPaths.Add("/feed/ref");
                         repeatPaths.Add("/ref");
 
-                        columns.j("/links/uri","uri");
-                        columns.j("/uri","uri");
-                        columns.j("/ref@id","uri");
-                        columns.j("/feed/ref@id","uri");
+                        columns.Put("/links/uri","uri");
+                        columns.Put("/uri","uri");
+                        columns.Put("/ref@id","uri");
+                        columns.Put("/feed/ref@id","uri");
 
                         xmlReader.C(false);
                         xmlReader.cg(columns);
@@ -603,7 +603,7 @@ namespace ceo190K {
                     }
 
                     string method = "POST";
-                    if(!AL.fM(dfv.nU("method"))) {
+                    if(!AL.IsNullOrEmpty(dfv.nU("method"))) {
                         method = dfv.nU("method");
                     }
 
@@ -635,7 +635,7 @@ namespace ceo190K {
                     }
                     string linksUrl = url + "$links/" + target;
                     if(dga >= 4) {
-                        linksUrl = url + dfv.nU("destinationentityset") + "/$ref" + (AL.fM(target)?"":"?$id=" + target);
+                        linksUrl = url + dfv.nU("destinationentityset") + "/$ref" + (AL.IsNullOrEmpty(target)?"":"?$id=" + target);
                     }
                     request.lM(linksUrl);
                     SendRequest(linksUrl,"",request,null,"DELETE",false,"");
@@ -656,26 +656,26 @@ namespace ceo190K {
 
                     if(mode.Equals("metadata")) {
                         result = url + "$metadata";
-                        if(!AL.fM(dfv.nU("customurlparams"))) {
+                        if(!AL.IsNullOrEmpty(dfv.nU("customurlparams"))) {
                             result = result + "?" + dfv.nU("customurlparams");
                         }
                     }else if(mode.Equals("insert")) {
-                        result = url + AL.ff(dfv.nU("entityset"));
-                        if(!AL.fM(dfv.nU("customurlparams"))) {
+                        result = url + AL.EscapeUrl(dfv.nU("entityset"));
+                        if(!AL.IsNullOrEmpty(dfv.nU("customurlparams"))) {
                             result = result + "?" + dfv.nU("customurlparams");
                         }
                     }else if(mode.Equals("search") || mode.Equals("id") || mode.Equals("entityhref")) {
-                        if(!AL.fM(dfv.nU("directurl"))) {
+                        if(!AL.IsNullOrEmpty(dfv.nU("directurl"))) {
                             return ValidateUrl(dfv.nU("directurl"));
                         }
                         string query = "";
                         string expand = "";
 
-                        if(!AL.fM(dfv.nU("expand"))) {
+                        if(!AL.IsNullOrEmpty(dfv.nU("expand"))) {
                             expand = dfv.nU("expand");
                             if(expand.StartsWith("Inline")) {
-                                expand = StringHelpers.V(expand,6,expand.Length);
-                                expand = AL.Oy(expand,",Inline","");
+                                expand = StringHelpers.Substring(expand,6,expand.Length);
+                                expand = AL.Replace(expand,",Inline","");
                             }
                         }
 
@@ -687,70 +687,70 @@ namespace ceo190K {
                             if(mode.Equals("entityhref")) {
                                 query = url;
                             }else{
-                                if(AL.fM(dfv.nU("entityset"))) {
+                                if(AL.IsNullOrEmpty(dfv.nU("entityset"))) {
                                     throw new WrappedOperationException("Either specify a directurl, or enter the entityset and url to the Odata services file.");
                                 }
-                                query = url + AL.ff(dfv.nU("entityset"));
+                                query = url + AL.EscapeUrl(dfv.nU("entityset"));
                             }
-                            if(!AL.fM(count) && count.ToLower().Equals("countonly")) {
+                            if(!AL.IsNullOrEmpty(count) && count.ToLower().Equals("countonly")) {
                                 query = query + "/$count?";
                             }else{
                                 query = query + "?";
                             }
-                            if(!AL.fM(count) && count.ToLower().Equals("inlinecount")) {
+                            if(!AL.IsNullOrEmpty(count) && count.ToLower().Equals("inlinecount")) {
                                 if(dga >= 4) {
                                     query = query + "$count=true&";
                                 }else{
                                     query = query + "$inlinecount=allpages&";
                                 }
                             }
-                            if(!AL.fM(dfv.nU("apply"))) {
+                            if(!AL.IsNullOrEmpty(dfv.nU("apply"))) {
                                 query = query + "$apply=" + dfv.nU("apply") + "&";
                             }
-                            if(!AL.fM(dfv.nU("select"))) {
-                                if(dfv.nU("select").Length < AL.tm(dfv.nU("maxselectlength"),1000)) {
-                                    query = query + "$select=" + AL.ff(AL.Oy(dfv.nU("select")," ","")) + "&";
+                            if(!AL.IsNullOrEmpty(dfv.nU("select"))) {
+                                if(dfv.nU("select").Length < AL.ParseInt(dfv.nU("maxselectlength"),1000)) {
+                                    query = query + "$select=" + AL.EscapeUrl(AL.Replace(dfv.nU("select")," ","")) + "&";
                                 }
                             }
-                            if(!AL.fM(dfv.nU("filter"))) {
-                                query = query + "$filter=" + AL.ff(dfv.nU("filter")) + "&";
+                            if(!AL.IsNullOrEmpty(dfv.nU("filter"))) {
+                                query = query + "$filter=" + AL.EscapeUrl(dfv.nU("filter")) + "&";
                             }
 
-                            if(!AL.fM(dfv.nU("orderby")) && !count.ToLower().Equals("countonly")) {
-                                query = query + "$orderby=" + AL.ff(dfv.nU("orderby")) + "&";
+                            if(!AL.IsNullOrEmpty(dfv.nU("orderby")) && !count.ToLower().Equals("countonly")) {
+                                query = query + "$orderby=" + AL.EscapeUrl(dfv.nU("orderby")) + "&";
                             }
 
-                            if(!AL.fM(dfv.nU("skip")) && !count.ToLower().Equals("countonly")) {
-                                query = query + "$skip=" + AL.ff(AL.Oy(dfv.nU("skip")," ","")) + "&";
+                            if(!AL.IsNullOrEmpty(dfv.nU("skip")) && !count.ToLower().Equals("countonly")) {
+                                query = query + "$skip=" + AL.EscapeUrl(AL.Replace(dfv.nU("skip")," ","")) + "&";
                             }
 
-                            if(!AL.fM(dfv.nU("top")) && !count.ToLower().Equals("countonly")) {
-                                query = query + "$top=" + AL.ff(AL.Oy(dfv.nU("top")," ","")) + "&";
+                            if(!AL.IsNullOrEmpty(dfv.nU("top")) && !count.ToLower().Equals("countonly")) {
+                                query = query + "$top=" + AL.EscapeUrl(AL.Replace(dfv.nU("top")," ","")) + "&";
                             }
                         }
 
-                        if(!AL.fM(expand) && !count.ToLower().Equals("countonly")) {
-                            query = query + "$expand=" + AL.ff(expand) + "&";
+                        if(!AL.IsNullOrEmpty(expand) && !count.ToLower().Equals("countonly")) {
+                            query = query + "$expand=" + AL.EscapeUrl(expand) + "&";
                         }
 
-                        if(!AL.fM(dfv.nU("customqueryoptions"))) {
+                        if(!AL.IsNullOrEmpty(dfv.nU("customqueryoptions"))) {
                             string options = dfv.nU("customqueryoptions");
                             if(options.StartsWith("&")) {
-                                options = StringHelpers.V(options,1,options.Length - 1);
+                                options = StringHelpers.Substring(options,1,options.Length - 1);
                             }
                             query = query + options;
                         }
 
-                        if(!AL.fM(dfv.nU("customurlparams"))) {
+                        if(!AL.IsNullOrEmpty(dfv.nU("customurlparams"))) {
                             query = query + dfv.nU("customurlparams");
                         }
 
-                        if(!AL.fM(dfv.nU("skiptoken"))) {
+                        if(!AL.IsNullOrEmpty(dfv.nU("skiptoken"))) {
                             query = query + dfv.nU("skiptoken");
                         }
 
                         if(query.EndsWith("&")) {
-                            query = StringHelpers.V(query,0,query.Length - 1);
+                            query = StringHelpers.Substring(query,0,query.Length - 1);
                         }
 
                         result = query;
@@ -759,8 +759,8 @@ namespace ceo190K {
                     return result;
                 }
                 private void AddRequestDigest(HttpRequestSettings request, string url) {
-                    if(AL.tH(dfv.nU("usesponlineauth"), false) && url.IndexOf("/_api/") > -1) {
-                        url = StringHelpers.V(url,0,url.IndexOf("/_api/") + 6);
+                    if(AL.ParseBool(dfv.nU("usesponlineauth"), false) && url.IndexOf("/_api/") > -1) {
+                        url = StringHelpers.Substring(url,0,url.IndexOf("/_api/") + 6);
                         string originalUrl = request.sz();
                         request.lM(url + "contextinfo");
                         HttpExchange contextRequest = new HttpExchange(request);
@@ -780,18 +780,18 @@ namespace ceo190K {
                     HttpExchange http = null;
                     ResponseStreamHandler handler = null;
                     try {
-                        if(!AL.fM(dfv.nU("token")) || !AL.fM(dfv.nU("oauthaccesstoken"))) {
+                        if(!AL.IsNullOrEmpty(dfv.nU("token")) || !AL.IsNullOrEmpty(dfv.nU("oauthaccesstoken"))) {
                             OperationItem settings = dfv.qJ();
-                            AL.OW(dfv.qa(),settings,false);
+                            AL.CopyAttributes(dfv.qa(),settings,false);
                             OAuthSigner.I(settings);
                             OAuthRequestSettings oauth = OAuthRequestSettings.jk(settings);
                             oauth.jN(dfv);
                             request.A("Authorization",OAuthSigner.V(oauth,"POST",url));
                             if (method.Equals("GET")) {
-                                bool lowerCase = AL.tH(dfv.nU("UseLowerCaseForBearerToken"), false);
+                                bool lowerCase = AL.ParseBool(dfv.nU("UseLowerCaseForBearerToken"), false);
                                 string authorization = OAuthSigner.V(oauth,"GET",url);
                                 if (lowerCase && authorization.StartsWith("Bearer")) {
-                                    authorization = "b" + StringHelpers.V(authorization,1);
+                                    authorization = "b" + StringHelpers.Substring(authorization,1);
                                 }
                                 request.A("Authorization",authorization);
                             }
@@ -801,7 +801,7 @@ namespace ceo190K {
                         http.r(body);
 
                         if(reader != null) {
-                            if(AL.tH(dfv.nU("addHeadersToOutput"),false)) {
+                            if(AL.ParseBool(dfv.nU("addHeadersToOutput"),false)) {
                                 reader.aO(true);
                                 reader.ae(http);
                                 reader.gz(url);
@@ -811,7 +811,7 @@ namespace ceo190K {
                         }
 
                         string count = dfv.nU("count");
-                        if(!AL.fM(count) && count.ToLower().Equals("countonly")) {
+                        if(!AL.IsNullOrEmpty(count) && count.ToLower().Equals("countonly")) {
                             HttpRequestRunner client = new HttpRequestRunner();
                             result.g = client.T(http,method);
                         }else if(readText) {
@@ -822,17 +822,17 @@ namespace ceo190K {
                         }
                     }catch(OperationException ex) {
                         if(http.W() == 404 && "id".Equals(mode)) { 
-                            throw new EntityNotFoundException(AL.QK(ex));
+                            throw new EntityNotFoundException(AL.ErrorMessage(ex));
                         }
                         for(int index = 0; index < dfv.ni("keynotfoundmessage"); index++) {
                             string message = dfv.Un("keynotfoundmessage",index);
-                            if(!AL.fM(message) && AL.j(AL.QK(ex),message,true)) {
-                                throw new EntityNotFoundException(AL.QK(ex));
+                            if(!AL.IsNullOrEmpty(message) && AL.Contains(AL.ErrorMessage(ex),message,true)) {
+                                throw new EntityNotFoundException(AL.ErrorMessage(ex));
                             }
                         }
                         throw ex;
                     }catch(System.Exception ex) {
-                        string error = AL.QK(ex);
+                        string error = AL.ErrorMessage(ex);
                         if(!error.Equals("Interrupted.")) {
                             throw new WrappedOperationException(error);
                         }
@@ -849,13 +849,13 @@ namespace ceo190K {
                     return result;
                 }
                 private void SetCharset(string charset) {
-                    if(!AL.fM(charset)) {
+                    if(!AL.IsNullOrEmpty(charset)) {
                         dfw = charset;
                     }
                 }
                 private string GetLink(OperationContext options) {
                     string link;
-                    if(!AL.fM(options.nU("link"))) {
+                    if(!AL.IsNullOrEmpty(options.nU("link"))) {
                         link = options.nU("link");
                     }else{
                         link = "";
@@ -876,31 +876,31 @@ namespace ceo190K {
                             if(type.IndexOf("#Collection(") == 0) {
                                 property.f = name;
                                 property.h = type;
-                                u.tk(property.f,property);
+                                u.Put(property.f,property);
                             }else if (type.IndexOf("Edm.") != 0 && name.IndexOf('.') > 0) {
-                                string[] typeParts = AL.OE(type,true,'|');
-                                string[] nameParts = AL.OE(name,true,'.');
+                                string[] typeParts = AL.Split(type,true,'|');
+                                string[] nameParts = AL.Split(name,true,'.');
                                 int depth = typeParts.Length < nameParts.Length ? typeParts.Length : nameParts.Length;
                                 ODataColumn parent = null;
                                 for(int level = 0; level < depth - 1; level++) {
                                     string part = nameParts [ level ];
                                     if(parent == null && u.ContainsKey(part)) {
-                                        parent = u.E(part);
+                                        parent = u.Get(part);
                                     }else if(parent == null) {
                                         parent = new ODataColumn();
                                         parent.f = part;
                                         parent.h = typeParts [ level ];
                                         parent.T = new TypedHashtable<string,ODataColumn>();
-                                        u.tk(parent.f,parent);
+                                        u.Put(parent.f,parent);
                                     }else{
                                         if(parent.T.ContainsKey(part)) {
-                                            parent = parent.T.E(part);
+                                            parent = parent.T.Get(part);
                                         }else{
                                             ODataColumn child = new ODataColumn();
                                             child.f = part;
                                             child.h = typeParts [ level ];
                                             child.T = new TypedHashtable<string,ODataColumn>();
-                                            parent.T.tk(child.f,child);
+                                            parent.T.Put(child.f,child);
                                             parent = child;
                                         }
                                     }
@@ -909,24 +909,24 @@ namespace ceo190K {
                                     string lastType = typeParts [ depth - 1 ];
                                     property.f = nameParts [ depth - 1 ];
                                     if(lastType.IndexOf("Edm.") > -1) {
-                                        property.h = StringHelpers.V(lastType,lastType.IndexOf("Edm."));
+                                        property.h = StringHelpers.Substring(lastType,lastType.IndexOf("Edm."));
                                     }else{
                                         property.h = lastType;
                                     }
-                                    parent.T.tk(property.f,property);
+                                    parent.T.Put(property.f,property);
                                 }
                             }else if(type.IndexOf("Edm.") != 0 && type.IndexOf("Edm.") > -1) {
                                 if(dfx.Equals("JSON")) {
                                     property.k = dfv.Un("propertyvalue",index);
                                 }
                                 property.f = name;
-                                property.h = StringHelpers.V(type,0,type.IndexOf(".Edm."));
+                                property.h = StringHelpers.Substring(type,0,type.IndexOf(".Edm."));
                                 property.S = true;
-                                u.tk(property.f,property);
+                                u.Put(property.f,property);
                             }else{
                                 property.f = dfv.Un("propertyname",index);
                                 property.h = dfv.Un("propertytype",index);
-                                u.tk(property.f,property);
+                                u.Put(property.f,property);
                             }
                         }
                     }else{
@@ -940,7 +940,7 @@ namespace ceo190K {
                     }
                 }
                 private void AddAcceptHeader(HttpRequestSettings request) {
-                    if(AL.tH(dfv.nU("appendAcceptHeader"),true)) {
+                    if(AL.ParseBool(dfv.nU("appendAcceptHeader"),true)) {
                         if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
                             request.A("accept","application/atom+xml,application/atomsvc+xml,application/xml");
                         }else if(dfx.Equals("JSON") && dga >= 4) {
@@ -975,14 +975,14 @@ namespace ceo190K {
                     return result;
                 }
                 public void yf(string version) {
-                    if(!AL.fM(version)) {
+                    if(!AL.IsNullOrEmpty(version)) {
                         if(version.IndexOf(';') > 0) {
-                            version = StringHelpers.V(version,0,version.IndexOf(';'));
+                            version = StringHelpers.Substring(version,0,version.IndexOf(';'));
                         }
-                        if(StringHelpers.I(version,"auto")) {
+                        if(StringHelpers.EqualsIgnoreCase(version,"auto")) {
                             dga = -1d;
                         }else{
-                            dga = AL.P(version,3,CultureInfo.GetCultureInfo("en-US"));
+                            dga = AL.ParseRounded(version,3,CultureInfo.GetCultureInfo("en-US"));
                         }
                         D(8, "Detected ODataVersion set to: " + (dga == -1 ? "Auto" : dga.ToString()));
                     }
@@ -995,8 +995,8 @@ namespace ceo190K {
                     }
                 }
                 protected internal void D(int level, string message) {
-                    if(!AL.fM(dfv.nU("logfile")) && !AL.fM(dfv.nU("verbosity")) && AL.tm(dfv.nU("verbosity"),1) >= level) {
-                        LogFile.I(dfv.nU("logfile")).u(AL.tm(dfv.nU("verbosity"),1),message);
+                    if(!AL.IsNullOrEmpty(dfv.nU("logfile")) && !AL.IsNullOrEmpty(dfv.nU("verbosity")) && AL.ParseInt(dfv.nU("verbosity"),1) >= level) {
+                        LogFile.Open(dfv.nU("logfile")).Write(AL.ParseInt(dfv.nU("verbosity"),1),message);
                     }
                 }
             }

@@ -8,7 +8,7 @@ namespace ceo190K {
 			bool allowResourceUrl = ddd.eP("AllowResourceUrl", false);
 			w.yh("allowresourceurl", allowResourceUrl.ToString());
 			w.yh("addHeadersToOutput", "true");
-			bool check = !ddl || !AL.fM(ddd.GetConnectionProperty("_sapcsrftoken"));
+			bool check = !ddl || !AL.IsNullOrEmpty(ddd.GetConnectionProperty("_sapcsrftoken"));
 			if (!check) {
 				w.yq("header:name", "X-CSRF-Token");
 				w.yq("header:value", "Fetch");
@@ -22,10 +22,10 @@ namespace ceo190K {
 		}
 		public string c() {
 			TextBuilder info = new TextBuilder();
-			info.lq("<mirorel:info                     desc='Test the connection to see if we can communicate with QuickBooks.'>");
-			info.lq("<input name='*'               desc='All inputs are available.' />");
-			info.lq("<output name='success'        desc='Whether the test was successful or not.' />");
-			info.lq("</mirorel:info>");
+			info.Append("<mirorel:info                     desc='Test the connection to see if we can communicate with QuickBooks.'>");
+			info.Append("<input name='*'               desc='All inputs are available.' />");
+			info.Append("<output name='success'        desc='Whether the test was successful or not.' />");
+			info.Append("</mirorel:info>");
 			return info.ToString();
 		}
 		public virtual void Ut(OperationItem response) {

@@ -13,17 +13,17 @@ namespace ceo190K {
 			IQueryEvaluationResult result;
 			bool check;
 			try {
-				dfm = AL.tH(U.GetConnectionProperty("SupportsFormulas"), dfm);
-				tableInfo = QueryHelpers.p(U, null, null, p.GetName(), true, false);
+				dfm = AL.ParseBool(U.GetConnectionProperty("SupportsFormulas"), dfm);
+				tableInfo = QueryHelpers.FindTable(U, null, null, p.GetName(), true, false);
 				tableKind = tableInfo.GetExtraInfo("other:TableKind");
 				tableHref = tableInfo.GetExtraInfo("other:TableHref");
-				this.r = AL.tH(tableInfo.GetExtraInfo("other:SupportsOffset"), this.r);
+				this.r = AL.ParseBool(tableInfo.GetExtraInfo("other:SupportsOffset"), this.r);
 				check = !this.r;
 				if (!check) {
-					this.r = !AL.tH(U.GetConnectionProperty("UseClientSidePaging"), false);
+					this.r = !AL.ParseBool(U.GetConnectionProperty("UseClientSidePaging"), false);
 				}
-				a = QueryHelpers.u(U, query.GetTable().GetCatalog(), query.GetTable().GetSchema(), query.GetTable().GetName());
-				this.j = QueryHelpers.p(U, query.GetTable().GetCatalog(), query.GetTable().GetSchema(), query.GetTable().GetName(), true, false);
+				a = QueryHelpers.GetTableColumns(U, query.GetTable().GetCatalog(), query.GetTable().GetSchema(), query.GetTable().GetName());
+				this.j = QueryHelpers.FindTable(U, query.GetTable().GetCatalog(), query.GetTable().GetSchema(), query.GetTable().GetName(), true, false);
 			}
 			catch (Exception ) {
 				tableKind = null;
@@ -57,9 +57,9 @@ namespace ceo190K {
 				} else {
 					supported = base.Uh(expression);
 					try {
-						tableInfo = QueryHelpers.p(U, null, null, p.GetName(), true, false);
+						tableInfo = QueryHelpers.FindTable(U, null, null, p.GetName(), true, false);
 						kind = tableInfo.GetExtraInfo("other:TableKind");
-						check = AL.fM(kind) || !kind.Equals("navigation_set");
+						check = AL.IsNullOrEmpty(kind) || !kind.Equals("navigation_set");
 						if (!check) {
 							supported = false;
 						}
@@ -68,14 +68,14 @@ namespace ceo190K {
 						if (!check) {
 							dfo.Pc(dfm);
 							dfo.PX(v);
-							isNavigation = AL.tS(tableKind, "navigation_set") || AL.tS(tableKind, "navigation_single");
+							isNavigation = AL.EqualsIgnoreCase(tableKind, "navigation_set") || AL.EqualsIgnoreCase(tableKind, "navigation_single");
 							dfo.Pj(isNavigation);
 							dfo.Y(a);
 							dfo.j("4.0");
 							dfo.N(dfl);
-							check = !isNavigation || !ODataRequestBuilder.N(a.A(), U, new TypedHashtable<string, ODataColumn>(), this.statement, AL.tH(this.j.GetExtraInfo("other:ParentIsSingle"), false));
+							check = !isNavigation || !ODataRequestBuilder.N(a.A(), U, new TypedHashtable<string, ODataColumn>(), this.statement, AL.ParseBool(this.j.GetExtraInfo("other:ParentIsSingle"), false));
 							if (!check) {
-								dfo.PY(StringHelpers.V(tableHref, tableHref.LastIndexOf('/') + 1));
+								dfo.PY(StringHelpers.Substring(tableHref, tableHref.LastIndexOf('/') + 1));
 							}
 
 							supported = dfo.Pv(this.statement);
@@ -108,7 +108,7 @@ namespace ceo190K {
 
 				try {
 					orderBy = ODataQueryTranslator.U(orderSpec, a, "", tableKind, m, functionNames, columnAliases);
-					check = !AL.fM(orderBy);
+					check = !AL.IsNullOrEmpty(orderBy);
 					if (!check) {
 						supported = false;
 					}
@@ -132,7 +132,7 @@ namespace ceo190K {
 				result = false;
 			} else {
 				supported = true;
-				check = !supported || !(column is SqlFormulaColumn) || !this.u && !this.q && !AL.tS("count", column.GetColumnName());
+				check = !supported || !(column is SqlFormulaColumn) || !this.u && !this.q && !AL.EqualsIgnoreCase("count", column.GetColumnName());
 				if (!check) {
 					formula = (SqlFormulaColumn)column;
 					check = !this.u;
@@ -147,12 +147,12 @@ namespace ceo190K {
 						m = false;
 					}
 
-					check = supported || !AL.tS(formula.GetColumnName(), "count") || formula.GetParameters().Size() != 0 && (formula.GetParameters().Size() != 1 || !(formula.GetParameters().Get(0) is SqlGeneralColumn));
+					check = supported || !AL.EqualsIgnoreCase(formula.GetColumnName(), "count") || formula.GetParameters().Size() != 0 && (formula.GetParameters().Size() != 1 || !(formula.GetParameters().Get(0) is SqlGeneralColumn));
 					if (!check) {
 						supported = true;
 					}
 					else {
-						check = !supported || !AL.tS(formula.GetColumnName(), "count") || !tableKind.Equals("navigation_set");
+						check = !supported || !AL.EqualsIgnoreCase(formula.GetColumnName(), "count") || !tableKind.Equals("navigation_set");
 						if (!check) {
 							supported = false;
 						}
@@ -225,7 +225,7 @@ namespace ceo190K {
 				try {
 					check = !supported;
 					if (!check) {
-						supported = !AL.tH(U.GetConnectionProperty("UseClientSidePaging"), false);
+						supported = !AL.ParseBool(U.GetConnectionProperty("UseClientSidePaging"), false);
 					}
 
 					check = !supported || !"navigation_set".Equals(tableKind) && !"navigation_single".Equals(tableKind);

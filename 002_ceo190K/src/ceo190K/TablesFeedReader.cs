@@ -79,13 +79,13 @@ namespace ceo190K {
 		public void ai(string contentType) {
 			// A content type containing "json" in any case wins over "xml" or "atom"; anything
 			// else is kept verbatim, and te() then records an error.
-			bool p = AL.fM(contentType) || !contentType.ToLower().Contains("json");
+			bool p = AL.IsNullOrEmpty(contentType) || !contentType.ToLower().Contains("json");
 			if (!p) {
 				dfx = "JSON";
 			} else {
 				// Unlike the json test, this check is case sensitive, so "XML" alone is kept as
 				// the raw type.
-				p = AL.fM(contentType) || !contentType.Contains("xml") && !contentType.Contains("atom");
+				p = AL.IsNullOrEmpty(contentType) || !contentType.Contains("xml") && !contentType.Contains("atom");
 				if (!p) {
 					dfx = "XML";
 				} else {
@@ -140,7 +140,7 @@ namespace ceo190K {
 						p = !(feedState == 0);
 						if (!p) {
 							// Only the characters between offset and offset + length are appended.
-							contentBuffer.lq(new string(buffer, offset, length));
+							contentBuffer.Append(new string(buffer, offset, length));
 							xmlParser.Q(buffer, offset, length);
 						} else {
 							// Before a root is seen the chunk is parsed first; it is buffered only
@@ -150,7 +150,7 @@ namespace ceo190K {
 								xmlParser.Q(buffer, offset, length);
 								p = feedState == -1;
 								if (!p) {
-									contentBuffer.lq(new string(buffer, offset, length));
+									contentBuffer.Append(new string(buffer, offset, length));
 								}
 							}
 						}
@@ -175,14 +175,14 @@ namespace ceo190K {
 			string p = "";
 			// Trims anything after the first "</entry>"; the 8 is the length of that tag, so it
 			// stays in the result.
-			int entryEnd = contentBuffer.D("</entry>");
-			bool ax = entryEnd == -1 || contentBuffer.T() <= entryEnd + 8;
+			int entryEnd = contentBuffer.IndexOf("</entry>");
+			bool ax = entryEnd == -1 || contentBuffer.Length() <= entryEnd + 8;
 			if (!ax) {
-				contentBuffer.E(entryEnd + 8);
+				contentBuffer.SetLength(entryEnd + 8);
 			}
 			// When no feed element is buffered, the entry text is wrapped in a feed element so the
 			// result has a single feed root.
-			ax = !(contentBuffer.D("<feed") == -1);
+			ax = !(contentBuffer.IndexOf("<feed") == -1);
 			if (!ax) {
 				p = string.Concat(new string[3] {
 					"<feed>",
@@ -256,7 +256,7 @@ namespace ceo190K {
 			if (!p) {
 				p = lastError is OperationException;
 				if (!p) {
-					throw new OperationException("TablesReader", AL.QK(lastError));
+					throw new OperationException("TablesReader", AL.ErrorMessage(lastError));
 				}
 				throw (OperationException)lastError;
 			}
@@ -271,10 +271,10 @@ namespace ceo190K {
 				for (int index = 0; index < entities.V(); index++) {
 					// Attributes copied from the service document go out first, so the fixed
 					// columns below overwrite any with the same name.
-					KeyCursor attributeNames = entities.j(index).p.N();
-					while (attributeNames.nM()) {
-						string key = (string)attributeNames.nd();
-						string value = (string)entities.j(index).p.p(key);
+					KeyCursor attributeNames = entities.j(index).p.GetKeyCursor();
+					while (attributeNames.MoveNext()) {
+						string key = (string)attributeNames.Key();
+						string value = (string)entities.j(index).p.Get(key);
 						SetValue(key, value);
 					}
 					SetValue("href", entities.j(index).P);
@@ -292,23 +292,23 @@ namespace ceo190K {
 					// after the last header, e.g. three headers put cookies at 4.
 					int position = 0;
 					if (headers != null) {
-						KeyCursor headerNames = headers.N();
-						while (headerNames.nM()) {
+						KeyCursor headerNames = headers.GetKeyCursor();
+						while (headerNames.MoveNext()) {
 							position++;
-							string headerName = (string)headerNames.nd();
+							string headerName = (string)headerNames.Key();
 							SetIndexedValue("odata:header_name", headerName, position);
-							SetIndexedValue("odata:header_value", (string)headers.p(headerName), position);
+							SetIndexedValue("odata:header_value", (string)headers.Get(headerName), position);
 						}
 					}
 
 					if (cookies != null) {
 						TextBuilder cookieText = new TextBuilder();
-						KeyCursor cookieNames = cookies.N();
-						while (cookieNames.nM()) {
-							string cookieName = (string)cookieNames.nd();
+						KeyCursor cookieNames = cookies.GetKeyCursor();
+						while (cookieNames.MoveNext()) {
+							string cookieName = (string)cookieNames.Key();
 							// Cookies are joined as "a=1; b=2", with no separator before the
 							// first.
-							cookieText.lq(cookieText.T() > 0 ? "; " : "").lq(cookieName).lq("=").lq(cookies.p(cookieName));
+							cookieText.Append(cookieText.Length() > 0 ? "; " : "").Append(cookieName).Append("=").Append(cookies.Get(cookieName));
 						}
 						position++;
 						SetIndexedValue("odata:header_name", "cookies", position);
@@ -318,7 +318,7 @@ namespace ceo190K {
 				}
 				p = lastError == null;
 				if (!p) {
-					throw lastError is OperationException ? (OperationException)lastError : new OperationException("TablesReader", AL.QK(lastError));
+					throw lastError is OperationException ? (OperationException)lastError : new OperationException("TablesReader", AL.ErrorMessage(lastError));
 				}
 			}
 		}
@@ -338,7 +338,7 @@ namespace ceo190K {
 		/// <param name="contentType"></param>
 		public void Y(string url, string contentType) {
 			// Content type decides the format here, with xml the default for anything not json.
-			if (!AL.fM(contentType) && contentType.ToLower().Contains("json")) {
+			if (!AL.IsNullOrEmpty(contentType) && contentType.ToLower().Contains("json")) {
 				dfx = "JSON";
 			} else {
 				dfx = "XML";
@@ -346,17 +346,17 @@ namespace ceo190K {
 			if (dfx.Equals("XML")) {
 				XmlItemReader reader = new XmlItemReader(dfv);
 				OrderedNameMap paths = new OrderedNameMap();
-				paths.j("/feed/title", "name");
+				paths.Put("/feed/title", "name");
 				reader.P(paths, "/feed", false);
 				reader.m(url);
 				SimpleList<OperationItem> rows = reader.Y();
 				currentEntity = new FeedTableEntry();
 				// Without a feed title, the name falls back to the text after the last '/' of J.
-				currentEntity.G = rows.f() == 0 ? StringHelpers.V(J,
-					J.LastIndexOf('/') + 1) : rows.FP(0).nX("name");
+				currentEntity.G = rows.Size() == 0 ? StringHelpers.Substring(J,
+					J.LastIndexOf('/') + 1) : rows.Get(0).nX("name");
 				// One trailing slash is dropped so the href matches the form of parsed entity
 				// hrefs for the duplicate check in U().
-				currentEntity.P = J.EndsWith("/") ? StringHelpers.V(J, 0, J.Length - 1) : J;
+				currentEntity.P = J.EndsWith("/") ? StringHelpers.Substring(J, 0, J.Length - 1) : J;
 				currentEntity.O = documentKind == 2 ? "Singleton" : "EntitySet";
 			} else {
 				throw new OperationException("OdataTablesReader", "JSON format is not supported for reading table data from feed.");
@@ -492,7 +492,7 @@ namespace ceo190K {
 						for (int index = 0; index < xmlParser.S(); index++) {
 							string name = xmlParser.K(index);
 							string value = xmlParser.m(index);
-							entity.p.j(name, value);
+							entity.p.Put(name, value);
 						}
 						string href = xmlParser.B("href");
 						// Relative hrefs are prefixed with J; any value starting with "http" is
@@ -561,7 +561,7 @@ namespace ceo190K {
 					// The title belongs to the entity added last in U(); its text also becomes the
 					// name when no name attribute was given.
 					FeedTableEntry component = entities.W();
-					p = !AL.fM(component.G);
+					p = !AL.IsNullOrEmpty(component.G);
 					if (!p) {
 						component.G = this.textBuffer;
 					}
@@ -570,7 +570,7 @@ namespace ceo190K {
 				// remove leaf
 				p = !(lastError == null);
 				if (!p) {
-					currentPath = StringHelpers.V(currentPath, 0, currentPath.LastIndexOf('/'));
+					currentPath = StringHelpers.Substring(currentPath, 0, currentPath.LastIndexOf('/'));
 				}
 			} catch (Exception e) {
 				lastError = e;
@@ -617,24 +617,24 @@ namespace ceo190K {
 					FeedTableEntry entity = entities.W();
 					p = !currentPath.ToLower().Equals("/json/value/name") && !currentPath.ToLower().Equals("/json/value/tablename");
 					if (!p) {
-						entity.G = AL.tz(this.textBuffer, true);
+						entity.G = AL.JsonUnescape(this.textBuffer, true);
 					} else {
 						p = !currentPath.ToLower().Equals("/json/value/title");
 						if (!p) {
-							entity.N = AL.tz(this.textBuffer, true);
+							entity.N = AL.JsonUnescape(this.textBuffer, true);
 						} else {
 							p = !currentPath.ToLower().Equals("/json/value/kind");
 							if (!p) {
-								entity.O = AL.tz(this.textBuffer, true);
+								entity.O = AL.JsonUnescape(this.textBuffer, true);
 							} else {
 								p = !currentPath.ToLower().Equals("/json/value/url");
 								if (!p) {
-									string url = AL.tz(this.textBuffer, true);
+									string url = AL.JsonUnescape(this.textBuffer, true);
 									p = url.StartsWith("http");
 									if (!p) {
 										url = J + url;
 									}
-									entity.P = AL.tz(url, true);
+									entity.P = AL.JsonUnescape(url, true);
 								}
 							}
 						}
@@ -645,14 +645,14 @@ namespace ceo190K {
 					p = !currentPath.ToLower().Equals("/json/d/entitysets") && !currentPath.ToLower().Equals("/json/entitysets") || !name.Equals("");
 					if (!p) {
 						FeedTableEntry entity = entities.W();
-						entity.G = AL.tz(this.textBuffer, true);
+						entity.G = AL.JsonUnescape(this.textBuffer, true);
 						entity.P = J + entity.G;
 					}
 				}
 				// Array items did not add a path segment, so no segment is removed for them.
 				p = lastError != null || name.Equals("");
 				if (!p) {
-					currentPath = StringHelpers.V(currentPath, 0, currentPath.LastIndexOf('/'));
+					currentPath = StringHelpers.Substring(currentPath, 0, currentPath.LastIndexOf('/'));
 				}
 			} catch (Exception e) {
 				lastError = e;
@@ -669,8 +669,8 @@ namespace ceo190K {
 			try {
 				bool p = !(lastError == null);
 				if (!p) {
-					// Values go through AL.fe before being stored in the row.
-					value = AL.fe(value);
+					// Values go through AL.DecodeXmlEntities before being stored in the row.
+					value = AL.DecodeXmlEntities(value);
 					dfv.Ul(key, value);
 				}
 			} catch (Exception e) {
@@ -688,7 +688,7 @@ namespace ceo190K {
 			try {
 				bool p = !(lastError == null);
 				if (!p) {
-					value = AL.fe(value);
+					value = AL.DecodeXmlEntities(value);
 					dfv.ct(key, value, position);
 				}
 			} catch (Exception e) {
@@ -747,7 +747,7 @@ namespace ceo190K {
 			bool noPrefix = name.IndexOf(':') == -1;
 			if (!noPrefix) {
 				// Keeps only the text after the first colon, e.g. "atom:feed" gives "feed".
-				result = StringHelpers.V(name, name.IndexOf(':') + 1);
+				result = StringHelpers.Substring(name, name.IndexOf(':') + 1);
 			} else {
 				result = name;
 			}

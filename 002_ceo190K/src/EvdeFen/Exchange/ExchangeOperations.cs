@@ -96,15 +96,15 @@ namespace ceo190K
 				r.yh("foldername", base.c);
 
 				string sUpdates = U.p();
-				if (AL.fM(sUpdates))
+				if (AL.IsNullOrEmpty(sUpdates))
 				{
 					throw new OperationException("ExchangeError", "You must specify column(s) to update");
 				}
 
 				// The column list comes back as "names|values", each half comma-separated, so name
 				// i pairs with value i; e.g. "a,b|1,2" sets a=1 and b=2.
-				string[] sNamesArray = AL.OR(AL.OR(sUpdates, false, "|")[0], false, ",");
-				string[] sValuesArray = AL.OR(AL.OR(sUpdates, false, "|")[1], false, ",");
+				string[] sNamesArray = AL.Split(AL.Split(sUpdates, false, "|")[0], false, ",");
+				string[] sValuesArray = AL.Split(AL.Split(sUpdates, false, "|")[1], false, ",");
 
 				// Add any field names and values being changed to the InfoSet
 				foreach (ColumnInfo c in colInfo)
@@ -116,11 +116,11 @@ namespace ceo190K
 					{
 						string fieldotherxpath = c.GetExtraInfo("other:XPath");
 						// If there's no specific xpath, use the default one built from the table and the field name
-						fieldotherxpath = AL.fM(fieldotherxpath) ? ExchangeProcedureBase.N(base.c) + @"/" + sNamesArray[fieldindex] : fieldotherxpath;
+						fieldotherxpath = AL.IsNullOrEmpty(fieldotherxpath) ? ExchangeProcedureBase.N(base.c) + @"/" + sNamesArray[fieldindex] : fieldotherxpath;
 						// The trailing '#' keys are appended once per matching column, building
 						// parallel lists that the request walks in step.
 						r.yh("fieldotherxpath#", fieldotherxpath);
-						r.yh("fieldotherindex#", AL.tN(c.GetExtraInfo("other:FieldIndex"), ""));
+						r.yh("fieldotherindex#", AL.DefaultIfEmpty(c.GetExtraInfo("other:FieldIndex"), ""));
 						r.yh("fieldname#", sNamesArray[fieldindex]);
 						r.yh("fieldvalue#", sValuesArray[fieldindex]);
 					}
@@ -141,20 +141,20 @@ namespace ceo190K
 				// A change key given in the statement wins; otherwise the current one is looked up
 				// so the update can still be sent.
 				string folderchangekey = U.Go();
-				if (AL.fM(folderchangekey))
+				if (AL.IsNullOrEmpty(folderchangekey))
 				{
 					folderchangekey = GetFolderChangeKey(base.c, folderId);
 				}
 				r.yh("folderchangekey", folderchangekey);
 
 				string sUpdates = U.m();
-				if (AL.fM(sUpdates))
+				if (AL.IsNullOrEmpty(sUpdates))
 				{
 					throw new OperationException("ExchangeError", "You must specify column(s) to update");
 				}
 				
-				string[] sNamesArray = AL.OR(AL.OR(sUpdates, false, "|")[0], false, ",");
-				string[] sValuesArray = AL.OR(AL.OR(sUpdates, false, "|")[1], false, ",");
+				string[] sNamesArray = AL.Split(AL.Split(sUpdates, false, "|")[0], false, ",");
+				string[] sValuesArray = AL.Split(AL.Split(sUpdates, false, "|")[1], false, ",");
 
 				// Add any field names and values being changed to the InfoSet
 				foreach (ColumnInfo c in colInfo)
@@ -164,9 +164,9 @@ namespace ceo190K
 					{
 						string fieldotherxpath = c.GetExtraInfo("other:XPath");
 						// If there's no specific xpath, use the default one built from the table and the field name
-						fieldotherxpath = AL.fM(fieldotherxpath) ? ExchangeProcedureBase.N(base.c) + @"/" + sNamesArray[fieldindex] : fieldotherxpath;
+						fieldotherxpath = AL.IsNullOrEmpty(fieldotherxpath) ? ExchangeProcedureBase.N(base.c) + @"/" + sNamesArray[fieldindex] : fieldotherxpath;
 						r.yh("fieldotherxpath#", fieldotherxpath);
-						r.yh("fieldotherindex#", AL.tN(c.GetExtraInfo("other:FieldIndex"), ""));
+						r.yh("fieldotherindex#", AL.DefaultIfEmpty(c.GetExtraInfo("other:FieldIndex"), ""));
 						r.yh("fieldotheruri#", c.GetExtraInfo("other:FieldURI"));
 						r.yh("fieldname#", sNamesArray[fieldindex]);
 						r.yh("fieldvalue#", sValuesArray[fieldindex]);
@@ -181,7 +181,7 @@ namespace ceo190K
 				r.yh("parentfoldername", U.G());
 				r.yh("folderid", _oRequest.nU("FolderId"));
 				string folderchangekey = U.Go();
-				if (AL.fM(folderchangekey))
+				if (AL.IsNullOrEmpty(folderchangekey))
 				{
 					folderchangekey = GetFolderChangeKey(base.c, _oRequest.nU("FolderId"));
 				}
@@ -226,9 +226,9 @@ namespace ceo190K
 			for (int i = 0; i < vals.Length; i++)
 			{
 				key = vals[i];
-				if (AL.fM(oOutput.nX(key)) == false)
+				if (AL.IsNullOrEmpty(oOutput.nX(key)) == false)
 				{
-					_oRequest.Ul(StringHelpers.V(key, 4), oOutput.nX(key));
+					_oRequest.Ul(StringHelpers.Substring(key, 4), oOutput.nX(key));
 				}
 			}
 			
@@ -256,17 +256,17 @@ namespace ceo190K
 			_oRequest = req;
 			B(_oRequest, true);
 
-			if (AL.fM(r.nX("emailaddress")))
+			if (AL.IsNullOrEmpty(r.nX("emailaddress")))
 			{
 				throw new OperationException("401", "The email address must be specified.");
 			}
 
-			if (AL.fM(r.nX("itemid")))
+			if (AL.IsNullOrEmpty(r.nX("itemid")))
 			{
 				throw new OperationException("401", "ItemId must be specified.");
 			}
 
-			if (AL.fM(r.nX("sendmeetinginvitations")) == false)
+			if (AL.IsNullOrEmpty(r.nX("sendmeetinginvitations")) == false)
 			{
 				string param = r.nX("sendmeetinginvitations").ToLower();
 				if (!(param.Equals("sendtonone") || param.Equals("sendonlytoall") || param.Equals("sendtoallandsavecopy") || param.Equals("sendonlytochanged")))
@@ -305,7 +305,7 @@ namespace ceo190K
                 // If the statement sets the emailaddress column, use that value as the attendee's new email address
                 foreach (SqlColumn column in O.GetStatement().GetColumns())
                 {
-                    if (StringHelpers.I(column.GetColumnName(), "emailaddress"))
+                    if (StringHelpers.EqualsIgnoreCase(column.GetColumnName(), "emailaddress"))
                     {
                         newEmailAddress = column.GetValueExpr().Evaluate().GetOriginalValue().ToString();
                     }
@@ -313,13 +313,13 @@ namespace ceo190K
 				foreach (ctAttendee a in _aAttendees)
 				{
 					// If this attendee is already in the list 
-					if (StringHelpers.I(r.nX("emailaddress"), a.GetOriginalEmailAddress()))
+					if (StringHelpers.EqualsIgnoreCase(r.nX("emailaddress"), a.GetOriginalEmailAddress()))
 					{
 						found = true;
 						// Update the name
 						a.SetName(r.nX("name"));
 						// Update the email address, if specified
-                        if (!StringHelpers.I(newEmailAddress, ""))
+                        if (!StringHelpers.EqualsIgnoreCase(newEmailAddress, ""))
                         {
                             a.SetEmailAddress(newEmailAddress);
                         }
@@ -335,13 +335,13 @@ namespace ceo190K
 
 			// The count and indexed name and address values let the request template repeat one
 			// attendee block per entry.
-			r.yh("totalattendees", Convert.ToString(_aAttendees.f()));
+			r.yh("totalattendees", Convert.ToString(_aAttendees.Size()));
 
 			// Set the args for each of the attendees which is then looped through in the request template
-			for (int i = 0; i < _aAttendees.f(); i++)
+			for (int i = 0; i < _aAttendees.Size(); i++)
 			{
-				r.yc("name#" + (i + 1), _aAttendees.FP(i).GetName());
-				r.yc("emailaddress#" + (i + 1), _aAttendees.FP(i).GetEmailAddress());
+				r.yc("name#" + (i + 1), _aAttendees.Get(i).GetName());
+				r.yc("emailaddress#" + (i + 1), _aAttendees.Get(i).GetEmailAddress());
 			}
 
             _oRequest.ci(new UpdateItemOperation(), r, this);
@@ -358,12 +358,12 @@ namespace ceo190K
 		private SimpleList<ctAttendee> GetAttendees()
 		{
 			// Pick the attendee list that belongs to the table
-			string attendeeType = StringHelpers.I(base.c, "Calendar_RequiredAttendees") ? "RequiredAttendees" : "OptionalAttendees";
+			string attendeeType = StringHelpers.EqualsIgnoreCase(base.c, "Calendar_RequiredAttendees") ? "RequiredAttendees" : "OptionalAttendees";
 			SimpleList<ctAttendee> l = new SimpleList<ctAttendee>();
             // Grab all current attendees... a little convoluted, but if we're updating something else and not the attendees, we need to know which were there before
             OperationItem oHelper = _oRequest.qJ();
             GetItemOperation op = new GetItemOperation();
-			AL.OW(oHelper, r, false);
+			AL.CopyAttributes(oHelper, r, false);
 			OperationItem[] resInfoSet = _oRequest.Ug(op, r);
 			string response = resInfoSet[0].nX("response");
 			XmlItemReader p = new XmlItemReader(_oRequest);

@@ -25,8 +25,8 @@ namespace ceo190K {
       H();
 
       // On macOS the platform HTTP client is used, so the HTTPS policy is set first.
-      if (AL.x()) {
-        AL.mz(mirorel, null);
+      if (AL.IsMacOS()) {
+        AL.UsePlatformHttpClient(mirorel, null);
         base.m.xT("UsePlatformHTTPClient=true");
       }
 
@@ -38,11 +38,11 @@ namespace ceo190K {
 
       // Saving defaults to true when the input is absent, so callers must pass false to send
       // without keeping a copy.
-      bool saveItemToFolder = AL.tH(mirorel.nU("saveItemToFolder"), true);
+      bool saveItemToFolder = AL.ParseBool(mirorel.nU("saveItemToFolder"), true);
       string savedItemFolder = "";
       if (saveItemToFolder) {
         // An empty folder input falls back to SentItems.
-        string folder = AL.tN(mirorel.nU("saveditemfolder"), "SentItems");
+        string folder = AL.DefaultIfEmpty(mirorel.nU("saveditemfolder"), "SentItems");
         string checkFolder = folder.ToLower();
 
         // The three lookups accept the name whole, as the last entry or as the first entry, so
@@ -84,9 +84,9 @@ namespace ceo190K {
           throw OperationErrors.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", tempDirty);
         }
 
-        responseSchema.j(itemBase + "@ResponseClass", "ResponseClass");
-        responseSchema.j(itemBase + "/ResponseCode", "ResponseCode");
-        responseSchema.j(itemBase + "/MessageText", "MessageText");
+        responseSchema.Put(itemBase + "@ResponseClass", "ResponseClass");
+        responseSchema.Put(itemBase + "/ResponseCode", "ResponseCode");
+        responseSchema.Put(itemBase + "/MessageText", "MessageText");
 
         log.P(responseSchema, itemBase, false);
 
@@ -98,9 +98,9 @@ namespace ceo190K {
       catch (Exception ex1) {
         // Only a reply holding a SOAP fault is rewritten; any other failure, including a
         // fault-free error reply, keeps its exception.
-        if (!AL.fM(xml) && xml.IndexOf("<s:Fault>") > -1) {
-          responseSchema.j("/Envelope/Body/Fault/faultcode", "ResponseCode");
-          responseSchema.j("/Envelope/Body/Fault/faultstring", "MessageText");
+        if (!AL.IsNullOrEmpty(xml) && xml.IndexOf("<s:Fault>") > -1) {
+          responseSchema.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
+          responseSchema.Put("/Envelope/Body/Fault/faultstring", "MessageText");
 
           // The timer is restarted with an empty name before the fault is parsed.
           log.o("");
@@ -109,7 +109,7 @@ namespace ceo190K {
           SimpleList<OperationItem> dr = log.Y();
           // A fault reply is expected to give at least one record; the first record's code and
           // string make up the error.
-          ex1 = new OperationException("ExchangeError [" + dr.FP(0).nX("ResponseCode") + "]", dr.FP(0).nX("MessageText"));
+          ex1 = new OperationException("ExchangeError [" + dr.Get(0).nX("ResponseCode") + "]", dr.Get(0).nX("MessageText"));
         }
         throw new WrappedOperationException(ex1);
       }
@@ -141,7 +141,7 @@ namespace ceo190K {
     /// </summary>
     protected internal virtual string MIROREL() {
       string rstream = "<mirorel:info desc='Updates the specified Item on an Exchange Instance.'>"
-             + bY.E("ews")
+             + OperationInputInfo.E("ews")
              + "<input name=server         desc='The URL to use for connecting to the Exchange server.' required=true />"
              + "<input name=user           desc='The user to use for authenticating to the Exchange server.' required=false />"
              + "<input name=password       desc='The password to use for authenticating to the Exchange server.' required=false />"

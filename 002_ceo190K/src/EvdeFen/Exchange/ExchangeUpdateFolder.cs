@@ -20,8 +20,8 @@ namespace ceo190K {
       OrderedNameMap responseSchema = new OrderedNameMap();
 
       H();
-      if (AL.x()) {
-        AL.mz(mirorel, null);
+      if (AL.IsMacOS()) {
+        AL.UsePlatformHttpClient(mirorel, null);
         m.xT("UsePlatformHTTPClient=true");
       }
 
@@ -56,15 +56,15 @@ namespace ceo190K {
         // Any reply that does not contain NoError anywhere is treated as a failure, and the first
         // response message's code and text are thrown.
         if (xml.IndexOf("NoError") < 0) {
-          responseSchema.j("/Envelope/Body/UpdateFolderResponse/ResponseMessages/UpdateFolderResponseMessage/ResponseCode", "ResponseCode");
-          responseSchema.j("/Envelope/Body/UpdateFolderResponse/ResponseMessages/UpdateFolderResponseMessage/MessageText", "MessageText");
+          responseSchema.Put("/Envelope/Body/UpdateFolderResponse/ResponseMessages/UpdateFolderResponseMessage/ResponseCode", "ResponseCode");
+          responseSchema.Put("/Envelope/Body/UpdateFolderResponse/ResponseMessages/UpdateFolderResponseMessage/MessageText", "MessageText");
 
           // The timer is restarted with an empty name before the error message is parsed.
           log.o("");
           log.P(responseSchema, "/Envelope/Body/UpdateFolderResponse/ResponseMessages/UpdateFolderResponseMessage", false);
           log.m(xml);
           SimpleList<OperationItem> dr = log.Y();
-          throw new OperationException("ExchangeError [" + dr.FP(0).nX("ResponseCode") + "]", dr.FP(0).nX("MessageText"));
+          throw new OperationException("ExchangeError [" + dr.Get(0).nX("ResponseCode") + "]", dr.Get(0).nX("MessageText"));
         }
 
         // The folder element is named after the folder's type, so each type in FindFolderOperation.b is tried,
@@ -73,8 +73,8 @@ namespace ceo190K {
         foreach (string folderType in FindFolderOperation.b) {
           string folders = string.Format(GRID_BASE, folderType);
           responseSchema = new OrderedNameMap();
-          responseSchema.j(folders + "@Id", "FolderId");
-          responseSchema.j(folders + "@ChangeKey", "ChangeKey");
+          responseSchema.Put(folders + "@Id", "FolderId");
+          responseSchema.Put(folders + "@ChangeKey", "ChangeKey");
           log.P(responseSchema, folders, false);
           log.m(xml);
 
@@ -84,15 +84,15 @@ namespace ceo190K {
       catch (Exception ex1) {
         // Only a SOAP fault reply is rewritten here; the ExchangeException thrown above is wrapped
         // unchanged.
-        if (!AL.fM(xml) && xml.IndexOf("<s:Fault>") > -1) {
-          responseSchema.j("/Envelope/Body/Fault/faultcode", "ResponseCode");
-          responseSchema.j("/Envelope/Body/Fault/faultstring", "MessageText");
+        if (!AL.IsNullOrEmpty(xml) && xml.IndexOf("<s:Fault>") > -1) {
+          responseSchema.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
+          responseSchema.Put("/Envelope/Body/Fault/faultstring", "MessageText");
 
           log.o("");
           log.P(responseSchema, "/Envelope/Body/Fault", false);
           log.m(xml);
           SimpleList<OperationItem> dr = log.Y();
-          ex1 = new OperationException("ExchangeError [" + dr.FP(0).nX("ResponseCode") + "]", dr.FP(0).nX("MessageText"));
+          ex1 = new OperationException("ExchangeError [" + dr.Get(0).nX("ResponseCode") + "]", dr.Get(0).nX("MessageText"));
         }
         throw new WrappedOperationException(ex1);
       }
@@ -116,8 +116,8 @@ namespace ceo190K {
     /// position belong together.
     /// </summary>
     private string GenerateUpdateFields(string folderName) {
-      gA sb = new gA();
-      sb.H(false);
+      XmlPathBuilder sb = new XmlPathBuilder();
+      sb.WriteDeclaration(false);
       string updateTag = N(folderName);
 
       int x = 0;
@@ -138,14 +138,14 @@ namespace ceo190K {
         if (!"Recurrence_Type,Recurrence_Duration".Contains(fieldName)) {
           // A field with an index is written as IndexedFieldURI carrying both the URI and the
           // index; a field without one is written as a plain FieldURI.
-          if (AL.fM(fieldIndex)) {
+          if (AL.IsNullOrEmpty(fieldIndex)) {
             urifield = updateField + "/t:FieldURI@FieldURI";
-            sb.B(urifield, fieldUri);
+            sb.Set(urifield, fieldUri);
           } else {
             urifield = updateField + "/t:IndexedFieldURI@FieldURI";
-            sb.B(urifield, fieldUri);
+            sb.Set(urifield, fieldUri);
             urifield = updateField + "/t:IndexedFieldURI@FieldIndex";
-            sb.B(urifield, fieldIndex);
+            sb.Set(urifield, fieldIndex);
           }
 
           urifield = updateField + "/" + updateTag;
@@ -156,7 +156,7 @@ namespace ceo190K {
           }
 
           // A given XPath replaces the path built above, including any aggregate child.
-          if (!AL.fM(fieldXpath)) {
+          if (!AL.IsNullOrEmpty(fieldXpath)) {
             urifield = updateField + "/" + u(updateTag, fieldXpath, fieldIndex);
           }
           // One trailing slash is removed so the path does not end in an empty step.
@@ -177,15 +177,15 @@ namespace ceo190K {
           } else if (urifield.Contains("{rec_dur}")) {
             urifield = urifield.Replace("{rec_dur}", Q());
           }
-          sb.B(urifield, fieldValue);
+          sb.Set(urifield, fieldValue);
 
           // An index also becomes the Key attribute, on the marked element if there is one and on
           // the value element otherwise.
-          if (!AL.fM(fieldIndex)) {
-            if (!AL.fM(keyattr)) {
-              sb.B(keyattr + "@Key", fieldIndex);
+          if (!AL.IsNullOrEmpty(fieldIndex)) {
+            if (!AL.IsNullOrEmpty(keyattr)) {
+              sb.Set(keyattr + "@Key", fieldIndex);
             } else {
-              sb.B(urifield + "@Key", fieldIndex);
+              sb.Set(urifield + "@Key", fieldIndex);
             }
           }
         }
@@ -217,7 +217,7 @@ namespace ceo190K {
     /// </summary>
     protected internal virtual string MIROREL() {
       string rstream = "<mirorel:info desc='Updates the specified Item on an Exchange Instance.'>"
-             + bY.E("ews")
+             + OperationInputInfo.E("ews")
              + "<input name=server         desc='The URL to use for connecting to the Exchange server.' required=true />"
              + "<input name=user           desc='The user to use for authenticating to the Exchange server.' required=false />"
              + "<input name=password       desc='The password to use for authenticating to the Exchange server.' required=false />"

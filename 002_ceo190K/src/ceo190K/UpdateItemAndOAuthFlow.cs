@@ -18,8 +18,8 @@ namespace ceo190K {
             outputs.o("ews");
             OrderedNameMap xpaths = new OrderedNameMap();
             H();
-            if (AL.x()) {
-                AL.mz(inputs, null);
+            if (AL.IsMacOS()) {
+                AL.UsePlatformHttpClient(inputs, null);
                 base.m.xT("UsePlatformHTTPClient=true");
             }
             string folderName = O.nU("foldername");
@@ -37,11 +37,11 @@ namespace ceo190K {
             string envelope = "<?xml version=\"1.0\" encoding=\"utf-8\"?>\r\n<soap:Envelope xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\"\r\n               xmlns:xsd=\"http://www.w3.org/2001/XMLSchema\"\r\n               xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"\r\n               xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\"\r\n               xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\">\r\n  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{5}  </soap:Header>\r\n  <soap:Body>\r\n    <m:UpdateItem {1}>\r\n      <m:ItemChanges>\r\n        <t:ItemChange>\r\n          <t:ItemId Id=\"{2}\" ChangeKey=\"{3}\"/>\r\n          <t:Updates>\r\n{4}          </t:Updates>\r\n        </t:ItemChange>\r\n      </m:ItemChanges>\r\n    </m:UpdateItem>\r\n  </soap:Body>\r\n</soap:Envelope>\r\n";
 
             // Calendar and Tasks items need extra preparation before the updates are built.
-            if (AL.tS(folderName, "Calendar") || AL.tS(folderName, "Tasks")) {
+            if (AL.EqualsIgnoreCase(folderName, "Calendar") || AL.EqualsIgnoreCase(folderName, "Tasks")) {
                 D(O, folderName);
             }
             string updates;
-            if (AL.tH(O.nU("isAttendeesTable"), false)) {
+            if (AL.ParseBool(O.nU("isAttendeesTable"), false)) {
                 // This throws if "totalattendees" is missing or not an integer. A count of 0 sends
                 // an empty attendee list, which replaces the existing attendees with none.
                 int attendeeCount = int.Parse(O.nU("totalattendees"));
@@ -71,7 +71,7 @@ namespace ceo190K {
             // field path.
             string attributes = BuildUpdateAttributes(folderName);
             HttpExchange request = new HttpExchange(base.m);
-            request.r(AL.mb(envelope, platform, attributes, itemId, changeKey, updates, impersonationHeader));
+            request.r(AL.Format(envelope, platform, attributes, itemId, changeKey, updates, impersonationHeader));
             string response = "";
             try {
                 try {
@@ -91,15 +91,15 @@ namespace ceo190K {
                         string itemsPath = "/Envelope/Body/UpdateItemResponse/ResponseMessages/UpdateItemResponseMessage/Items/{0}/ItemId";
                         // The item element name is chosen per folder, and the new Id and ChangeKey
                         // are read from that element.
-                        string itemPath = AL.mb(itemsPath, N(folderName));
-                        xpaths.j(itemPath + "@Id", "ItemId");
-                        xpaths.j(itemPath + "@ChangeKey", "ChangeKey");
+                        string itemPath = AL.Format(itemsPath, N(folderName));
+                        xpaths.Put(itemPath + "@Id", "ItemId");
+                        xpaths.Put(itemPath + "@ChangeKey", "ChangeKey");
                         outputs.P(xpaths, itemPath, false);
                         outputs.m(response);
                         outputs.I();
                     } else {
-                        xpaths.j("/Envelope/Body/UpdateItemResponse/ResponseMessages/UpdateItemResponseMessage/ResponseCode", "ResponseCode");
-                        xpaths.j("/Envelope/Body/UpdateItemResponse/ResponseMessages/UpdateItemResponseMessage/MessageText", "MessageText");
+                        xpaths.Put("/Envelope/Body/UpdateItemResponse/ResponseMessages/UpdateItemResponseMessage/ResponseCode", "ResponseCode");
+                        xpaths.Put("/Envelope/Body/UpdateItemResponse/ResponseMessages/UpdateItemResponseMessage/MessageText", "MessageText");
                         // Clearing the output name lets the error row be read back as row 0 below.
                         outputs.o("");
                         outputs.P(xpaths, "/Envelope/Body/UpdateItemResponse/ResponseMessages/UpdateItemResponseMessage", false);
@@ -107,21 +107,21 @@ namespace ceo190K {
                         SimpleList<OperationItem> rows = outputs.Y();
                         // A non-success response is turned into an exception that carries the
                         // server's ResponseCode and MessageText.
-                        throw new OperationException("ExchangeError [" + rows.FP(0).nX("ResponseCode") + "]", rows.FP(0).nX("MessageText"));
+                        throw new OperationException("ExchangeError [" + rows.Get(0).nX("ResponseCode") + "]", rows.Get(0).nX("MessageText"));
                     }
                 } catch (Exception ex) {
                     // A SOAP fault replaces whatever exception was caught with one built from
                     // faultcode and faultstring. This happens only when a response was actually
                     // received and it contains "<s:Fault>". Every failure then leaves wrapped in
                     // WrappedOperationException.
-                    if (!AL.fM(response) && response.IndexOf("<s:Fault>") > -1) {
-                        xpaths.j("/Envelope/Body/Fault/faultcode", "ResponseCode");
-                        xpaths.j("/Envelope/Body/Fault/faultstring", "MessageText");
+                    if (!AL.IsNullOrEmpty(response) && response.IndexOf("<s:Fault>") > -1) {
+                        xpaths.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
+                        xpaths.Put("/Envelope/Body/Fault/faultstring", "MessageText");
                         outputs.o("");
                         outputs.P(xpaths, "/Envelope/Body/Fault", false);
                         outputs.m(response);
                         SimpleList<OperationItem> faultRows = outputs.Y();
-                        ex = new OperationException("ExchangeError [" + faultRows.FP(0).nX("ResponseCode") + "]", faultRows.FP(0).nX("MessageText"));
+                        ex = new OperationException("ExchangeError [" + faultRows.Get(0).nX("ResponseCode") + "]", faultRows.Get(0).nX("MessageText"));
                     }
 
                     throw new WrappedOperationException(ex);
@@ -143,12 +143,12 @@ namespace ceo190K {
         /// targets the same field.
         /// </summary>
         private string BuildUpdates(string tableName) {
-            var changes = new gA();
+            var changes = new XmlPathBuilder();
             var setFields = new SimpleList<string>();
             var map = new TypedHashtable<string, string>();
-            changes.H(false);
+            changes.WriteDeclaration(false);
             string elementName = N(tableName);
-            var paths = new SimpleList<eZ>();
+            var paths = new SimpleList<WrittenField>();
             for (int i = 0; i < O.ni("fieldname"); i++) {
                 bool merged = false;
                 var path = "";
@@ -162,7 +162,7 @@ namespace ceo190K {
                 var isDelete = false;
                 // An empty value becomes a DeleteItemField. Deletes carry only the field URI and
                 // never a value element.
-                if (AL.fM(fieldValue)) {
+                if (AL.IsNullOrEmpty(fieldValue)) {
                     changePath = "t:DeleteItemField[" + i + "]";
                     isDelete = true;
                 }
@@ -171,18 +171,18 @@ namespace ceo190K {
                 // field name found inside that text, including an empty name, produces no change
                 // element at all.
                 if ("Recurrence_Type,Recurrence_Duration".IndexOf(fieldName) < 0) {
-                    if (AL.fM(fieldIndex)) {
+                    if (AL.IsNullOrEmpty(fieldIndex)) {
                         path = changePath + "/t:FieldURI@FieldURI";
-                        map.tk(path, fieldUri);
+                        map.Put(path, fieldUri);
                         setFields.Add(path);
                     } else {
                         // Indexed fields write both FieldURI and FieldIndex, from the field URI and
                         // the field's index.
                         path = changePath + "/t:IndexedFieldURI@FieldURI";
-                        map.tk(path, fieldUri);
+                        map.Put(path, fieldUri);
                         setFields.Add(path);
                         path = changePath + "/t:IndexedFieldURI@FieldIndex";
-                        map.tk(path, fieldIndex);
+                        map.Put(path, fieldIndex);
                         setFields.Add(path);
                     }
 
@@ -194,7 +194,7 @@ namespace ceo190K {
                             path = path + "/" + fieldName;
                         }
 
-                        if (!AL.fM(fieldXPath)) {
+                        if (!AL.IsNullOrEmpty(fieldXPath)) {
                             // An explicit XPath replaces the default item-element path entirely.
                             path = changePath + "/" + u(elementName, fieldXPath, fieldIndex);
                         }
@@ -220,23 +220,23 @@ namespace ceo190K {
                         // Merging: when an earlier field shares more than one segment name with
                         // this path and has the same URI, this value is written into that earlier
                         // change element instead of a new one.
-                        var enumerator = paths.C();
+                        var enumerator = paths.GetCursor();
                         try {
                             while (enumerator.MoveNext()) {
-                                eZ existing = enumerator.get_Current();
+                                WrittenField existing = enumerator.get_Current();
                                 SimpleList<string> commonSegments = existing.o(path);
-                                if (commonSegments.f() > 1 && AL.tS(existing.C(), fieldUri)) {
+                                if (commonSegments.Size() > 1 && AL.EqualsIgnoreCase(existing.C(), fieldUri)) {
                                     // The FieldURI entry for this position is removed from the
                                     // map, so the merged position emits no FieldURI of its own.
-                                    map.o(changePath + "/t:FieldURI@FieldURI");
-                                    var segmentEnumerator = commonSegments.C();
+                                    map.Take(changePath + "/t:FieldURI@FieldURI");
+                                    var segmentEnumerator = commonSegments.GetCursor();
                                     try {
                                         while (segmentEnumerator.MoveNext()) {
                                             string segment = segmentEnumerator.get_Current();
                                             // Each shared segment is pinned to its first instance
                                             // ([0]) so that both values land inside the same
                                             // element.
-                                            path = AL.Oy(path, "/" + segment, "/" + segment + "[0]");
+                                            path = AL.Replace(path, "/" + segment, "/" + segment + "[0]");
                                         }
                                     } finally {
                                         ((IDisposable)segmentEnumerator)?.Dispose();
@@ -245,9 +245,9 @@ namespace ceo190K {
                                     // The change index is renumbered. For example, position 3
                                     // merging into position 1 turns "SetItemField[3]" into
                                     // "SetItemField[1]".
-                                    path = AL.Oy(path, "[" + i + "]", "[" + existing.u() + "]");
+                                    path = AL.Replace(path, "[" + i + "]", "[" + existing.u() + "]");
                                     path = AddPrefix("t", elementName, path);
-                                    map.tk(path, fieldValue);
+                                    map.Put(path, fieldValue);
                                     setFields.Add(path);
                                     merged = true;
                                 }
@@ -259,19 +259,19 @@ namespace ceo190K {
                         // Only unmerged paths are remembered, so later fields can merge only into
                         // the first occurrence of a field.
                         if (!merged) {
-                            var item = new eZ(path, fieldUri, i);
+                            var item = new WrittenField(path, fieldUri, i);
                             paths.Add(item);
                             path = AddPrefix("t", elementName, path);
-                            map.tk(path, fieldValue);
+                            map.Put(path, fieldValue);
                             setFields.Add(path);
-                            if (!AL.fM(fieldIndex)) {
-                                if (!AL.fM(keyPath)) {
+                            if (!AL.IsNullOrEmpty(fieldIndex)) {
+                                if (!AL.IsNullOrEmpty(keyPath)) {
                                     // The Key attribute goes on the element that held "{key}", or
                                     // otherwise on the value element itself.
-                                    map.tk(keyPath + "@Key", fieldIndex);
+                                    map.Put(keyPath + "@Key", fieldIndex);
                                     setFields.Add(keyPath + "@Key");
                                 } else {
-                                    map.tk(path + "@Key", fieldIndex);
+                                    map.Put(path + "@Key", fieldIndex);
                                     setFields.Add(path + "@Key");
                                 }
                             }
@@ -282,12 +282,12 @@ namespace ceo190K {
 
             // The output order follows setFields. Entries whose map key was removed or never set
             // are skipped.
-            var fieldEnumerator = setFields.C();
+            var fieldEnumerator = setFields.GetCursor();
             try {
                 while (fieldEnumerator.MoveNext()) {
                     string field = fieldEnumerator.get_Current();
                     if (map.ContainsKey(field)) {
-                        changes.B(field, map.E(field));
+                        changes.Set(field, map.Get(field));
                     }
                 }
             } finally {
@@ -297,7 +297,7 @@ namespace ceo190K {
             var str = changes.ToString();
             // A change element left with nothing inside, for example after a merge, is dropped
             // from the output text.
-            str = AL.Oy(str, "<t:SetItemField></t:SetItemField>", "");
+            str = AL.Replace(str, "<t:SetItemField></t:SetItemField>", "");
             return str;
         }
         
@@ -319,10 +319,10 @@ namespace ceo190K {
         private string BuildUpdateAttributes(string folderName) {
             var attributes = "ConflictResolution=\"AlwaysOverwrite\"";
             string disposition = " MessageDisposition=\"SaveOnly\"";
-            string invitations = (AL.fM(O.nU("sendmeetinginvitations")) ? " SendMeetingInvitationsOrCancellations=\"SendToNone\"" : (" SendMeetingInvitationsOrCancellations=\"" + O.nU("sendmeetinginvitations") + "\""));
-            if (AL.tS(folderName, "calendar") || folderName.ToLower().Contains("attendees")) {
+            string invitations = (AL.IsNullOrEmpty(O.nU("sendmeetinginvitations")) ? " SendMeetingInvitationsOrCancellations=\"SendToNone\"" : (" SendMeetingInvitationsOrCancellations=\"" + O.nU("sendmeetinginvitations") + "\""));
+            if (AL.EqualsIgnoreCase(folderName, "calendar") || folderName.ToLower().Contains("attendees")) {
                 attributes += invitations;
-            } else if (!AL.tS(folderName, "contacts") && !AL.tS(folderName, "tasks")) {
+            } else if (!AL.EqualsIgnoreCase(folderName, "contacts") && !AL.EqualsIgnoreCase(folderName, "tasks")) {
                 attributes += disposition;
             }
 
@@ -344,7 +344,7 @@ namespace ceo190K {
         /// read by position.
         /// </summary>
         protected internal virtual string r() {
-            string info = "<mirorel:info desc='Updates the specified Item on an Exchange Instance.'>" + bY.E("ews") + "<input name=server         desc='The URL to use for connecting to the Exchange server.' required=true /><input name=user           desc='The user to use for authenticating to the Exchange server.' required=false /><input name=password       desc='The password to use for authenticating to the Exchange server.' required=false /><input name=cookies        desc='The cookies to use for authenticating to the online Exchange server.' /><input name=authscheme\t\t  desc='The scheme to use when authenticating to the Exchange server.' values='NTLM,BASIC,DIGEST,NONE,NEGOTIATE,KERBEROSDELEGATION,OAUTH' default='BASIC' /><input name=kerberosspn    desc='The Service Principal Name for the Kerberos Domain Controller.' /><input name=usesso         desc='Whether or not to use Single Sign-On to authenticate to Exchange.' /><input name='kerberoskdc'       desc='The KDC setting of Kerberos, available when authscheme is Negotiate. '/><input name='kerberosrealm'     desc='The Realm setting of Kerberos, available when authscheme is Negotiate. '/><input name='firewall_server'   desc='The IP address or host name of the firewall.' source='firewall_host' /><input name='firewall_port'     desc='The port number of the firewall.' source='firewall_port' /><input name='firewall_user'     desc='The user Id used to authenticate with the firewall.' source='firewall_user' /><input name='firewall_password' desc='The password used to authenticate with the firewall.' source='firewall_password' /><input name='firewall_type'     desc='The type of the firewall.' values='NONE,TUNNEL,SOCKS4,SOCKS5' source='firewall_type' default='NONE'/><input name='proxy_server'      desc='The IP address or host name of the proxy server used for the request.' source='proxy_server' /><input name='proxy_auto'        desc='Whether or not the proxy should be detected from Windows system settings. This takes precedence over other proxy settings and is not available in Java.' source='proxy_auto' value='TRUE,FALSE' default='FALSE' /><input name='proxy_port'        desc='The port number of the proxy server.' source='proxy_port' /><input name='proxy_user'        desc='The user Id used to authenticate with the proxy server.' source='proxy_user' /><input name='proxy_password'    desc='The password used to authenticate with the proxy server.' source='proxy_password' /><input name='proxy_authscheme'  desc='The authentication scheme of the proxy server.'  values='BASIC,DIGEST,PROPRIETARY,NONE,NTLM,NEGOTIATE' def='BASIC' /><input name='proxy_authtoken'   desc='The proxy authentication token.' /><input name='proxy_ssltype'     desc='The SSL type of the proxy server.'  values='AUTO, ALWAYS, NEVER, TUNNEL' def='AUTO'/><input name=logfile      desc='Specifies a file where the request and response XML is logged.'/><input name=verbosity    desc='An integer describing the level of logging detail to use.'/><input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><input name=itemid                desc='The ID of the item to be updated.' /><input name=itemchangekey         desc='The ChangeKey of the item to be updated.' /><input name=foldername            desc='The folder where the item to be updated is contained.'/><input name=platform              desc='The Exchange platform to use for the request.'/><input name=fieldname#            desc='The names of the columns to be updated.'/><input name=fieldvalue#           desc='The value of the columns to be updated.'/><input name=fieldotherxpath#      desc='The XPath of the column for the request/response.'/><input name=fieldotherindex#      desc='The index used to distinguished IndexedFields.'/><input name=fielduri#             desc='The Exchange-specific URI for the column.'/><output name=itemid               desc='The ID of the item.' /><output name=itemchangekey        desc='The ChangeKey of the item.' /><output name=*                    desc='Entities may be returned with many values.'/></mirorel:info>";
+            string info = "<mirorel:info desc='Updates the specified Item on an Exchange Instance.'>" + OperationInputInfo.E("ews") + "<input name=server         desc='The URL to use for connecting to the Exchange server.' required=true /><input name=user           desc='The user to use for authenticating to the Exchange server.' required=false /><input name=password       desc='The password to use for authenticating to the Exchange server.' required=false /><input name=cookies        desc='The cookies to use for authenticating to the online Exchange server.' /><input name=authscheme\t\t  desc='The scheme to use when authenticating to the Exchange server.' values='NTLM,BASIC,DIGEST,NONE,NEGOTIATE,KERBEROSDELEGATION,OAUTH' default='BASIC' /><input name=kerberosspn    desc='The Service Principal Name for the Kerberos Domain Controller.' /><input name=usesso         desc='Whether or not to use Single Sign-On to authenticate to Exchange.' /><input name='kerberoskdc'       desc='The KDC setting of Kerberos, available when authscheme is Negotiate. '/><input name='kerberosrealm'     desc='The Realm setting of Kerberos, available when authscheme is Negotiate. '/><input name='firewall_server'   desc='The IP address or host name of the firewall.' source='firewall_host' /><input name='firewall_port'     desc='The port number of the firewall.' source='firewall_port' /><input name='firewall_user'     desc='The user Id used to authenticate with the firewall.' source='firewall_user' /><input name='firewall_password' desc='The password used to authenticate with the firewall.' source='firewall_password' /><input name='firewall_type'     desc='The type of the firewall.' values='NONE,TUNNEL,SOCKS4,SOCKS5' source='firewall_type' default='NONE'/><input name='proxy_server'      desc='The IP address or host name of the proxy server used for the request.' source='proxy_server' /><input name='proxy_auto'        desc='Whether or not the proxy should be detected from Windows system settings. This takes precedence over other proxy settings and is not available in Java.' source='proxy_auto' value='TRUE,FALSE' default='FALSE' /><input name='proxy_port'        desc='The port number of the proxy server.' source='proxy_port' /><input name='proxy_user'        desc='The user Id used to authenticate with the proxy server.' source='proxy_user' /><input name='proxy_password'    desc='The password used to authenticate with the proxy server.' source='proxy_password' /><input name='proxy_authscheme'  desc='The authentication scheme of the proxy server.'  values='BASIC,DIGEST,PROPRIETARY,NONE,NTLM,NEGOTIATE' def='BASIC' /><input name='proxy_authtoken'   desc='The proxy authentication token.' /><input name='proxy_ssltype'     desc='The SSL type of the proxy server.'  values='AUTO, ALWAYS, NEVER, TUNNEL' def='AUTO'/><input name=logfile      desc='Specifies a file where the request and response XML is logged.'/><input name=verbosity    desc='An integer describing the level of logging detail to use.'/><input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' /><input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/><input name=itemid                desc='The ID of the item to be updated.' /><input name=itemchangekey         desc='The ChangeKey of the item to be updated.' /><input name=foldername            desc='The folder where the item to be updated is contained.'/><input name=platform              desc='The Exchange platform to use for the request.'/><input name=fieldname#            desc='The names of the columns to be updated.'/><input name=fieldvalue#           desc='The value of the columns to be updated.'/><input name=fieldotherxpath#      desc='The XPath of the column for the request/response.'/><input name=fieldotherindex#      desc='The index used to distinguished IndexedFields.'/><input name=fielduri#             desc='The Exchange-specific URI for the column.'/><output name=itemid               desc='The ID of the item.' /><output name=itemchangekey        desc='The ChangeKey of the item.' /><output name=*                    desc='Entities may be returned with many values.'/></mirorel:info>";
             
             return info;
         }
@@ -355,7 +355,7 @@ namespace ceo190K {
         /// Records the value path, field URI and input position of a field already written, so that
         /// later fields can merge into its change element.
         /// </summary>
-        internal sealed class eZ {
+        internal sealed class WrittenField {
             private string fullPath;
 
             private string parentSegment;
@@ -364,9 +364,9 @@ namespace ceo190K {
 
             private int position;
             
-            public eZ(string path, string fieldUri, int index) {
+            public WrittenField(string path, string fieldUri, int index) {
                 // Backslashes are normalised to slashes so that segment matching works.
-                fullPath = AL.Oy(path, "\\", "/");
+                fullPath = AL.Replace(path, "\\", "/");
                 parentSegment = GetParentSegment();
                 uri = fieldUri;
                 position = index;
@@ -388,7 +388,7 @@ namespace ceo190K {
             /// The path must have at least two segments, or the index below is out of range.
             /// </summary>
             private string GetParentSegment() {
-                string[] segments = StringHelpers.m(fullPath, "/");
+                string[] segments = StringHelpers.Split(fullPath, "/");
                 string parent = segments[segments.Length - 2];
                 
                 return parent;
@@ -401,15 +401,15 @@ namespace ceo190K {
             /// </summary>
             public SimpleList<string> o(string path) {
                 var common = new SimpleList<string>();
-                path = AL.Oy(path, "\\", "/");
-                path = StringHelpers.V(path, path.IndexOf("/") + 1);
-                var ownSegments = StringHelpers.m(fullPath, "/");
-                var otherSegments = StringHelpers.m(path, "/");
+                path = AL.Replace(path, "\\", "/");
+                path = StringHelpers.Substring(path, path.IndexOf("/") + 1);
+                var ownSegments = StringHelpers.Split(fullPath, "/");
+                var otherSegments = StringHelpers.Split(path, "/");
                 string[] ownArray = ownSegments;
                 foreach (var own in ownArray) {
                     string[] otherArray = otherSegments;
                     foreach (var other in otherArray) {
-                        if (AL.tS(own, other)) {
+                        if (AL.EqualsIgnoreCase(own, other)) {
                             common.Add(own);
                         }
                     }
@@ -501,8 +501,8 @@ namespace ceo190K {
                     columnName = ((SqlGeneralColumn)sqlCriteria.GetLeft()).GetColumnName();
                     var listValues = new SimpleList<string>();
                     QueryHelpers.H(sqlCriteria, listValues, columnName, -1);
-                    if (listValues.f() == 1) {
-                        value = listValues.FP(0);
+                    if (listValues.Size() == 1) {
+                        value = listValues.Get(0);
                     }
                 }
 
@@ -513,7 +513,7 @@ namespace ceo190K {
                         condition.j(value);
                         condition.S(@operator);
                         // Conditions are keyed by the lower-cased column name.
-                        conditions.tk(columnName.ToLower(), condition);
+                        conditions.Put(columnName.ToLower(), condition);
                     }
 
                     result = base.Visit(expression);
@@ -522,7 +522,7 @@ namespace ceo190K {
                     // the values become a single quoted equality with quotes doubled. Otherwise
                     // they are spliced into IN (...) as given, so they must already be valid SQL
                     // literals.
-                    result = ((@operator != ComparisonType.IN || !AL.tS(columnName, column)) ? base.Visit(expression) : ((valueCount <= 0) ? SqlParser.Parse("select * from t where [" + column + "]='" + (values ?? "").Replace("'", "''") + "'").GetSelect().GetCriteria() : SqlParser.Parse("select * from t where [" + column + "] IN (" + values + ")").GetSelect().GetCriteria()));
+                    result = ((@operator != ComparisonType.IN || !AL.EqualsIgnoreCase(columnName, column)) ? base.Visit(expression) : ((valueCount <= 0) ? SqlParser.Parse("select * from t where [" + column + "]='" + (values ?? "").Replace("'", "''") + "'").GetSelect().GetCriteria() : SqlParser.Parse("select * from t where [" + column + "] IN (" + values + ")").GetSelect().GetCriteria()));
                 }
             } else {
                 result = base.Visit(expression);
@@ -574,37 +574,37 @@ namespace ceo190K {
         protected internal virtual void Fn(OperationContext inputs, OperationItem outputs)
         {
             IDataConnection connection = (IDataConnection)inputs.nn("connection");
-            if (!AL.fM(connection.GetConnectionProperty("OAuthVersion")))
+            if (!AL.IsNullOrEmpty(connection.GetConnectionProperty("OAuthVersion")))
             {
                 O = connection.GetConnectionProperty("OAuthVersion");
             }
 
-            if (!AL.fM(connection.GetConnectionProperty("OAuthAuthorizationUrl")))
+            if (!AL.IsNullOrEmpty(connection.GetConnectionProperty("OAuthAuthorizationUrl")))
             {
                 Y = connection.GetConnectionProperty("OAuthAuthorizationUrl");
             }
 
-            if (!AL.fM(connection.GetConnectionProperty("OAuthAccessTokenUrl")))
+            if (!AL.IsNullOrEmpty(connection.GetConnectionProperty("OAuthAccessTokenUrl")))
             {
                 m = connection.GetConnectionProperty("OAuthAccessTokenUrl");
             }
 
-            if (!AL.fM(connection.GetConnectionProperty("OAuthRequestTokenUrl")))
+            if (!AL.IsNullOrEmpty(connection.GetConnectionProperty("OAuthRequestTokenUrl")))
             {
                 t = connection.GetConnectionProperty("OAuthRequestTokenUrl");
             }
 
-            if (!AL.fM(connection.GetConnectionProperty("OAuthRefreshTokenURL")))
+            if (!AL.IsNullOrEmpty(connection.GetConnectionProperty("OAuthRefreshTokenURL")))
             {
                 X = connection.GetConnectionProperty("OAuthRefreshTokenURL");
             }
 
-            if (!AL.fM(connection.GetConnectionProperty("OAuthGrantType")))
+            if (!AL.IsNullOrEmpty(connection.GetConnectionProperty("OAuthGrantType")))
             {
                 F = connection.GetConnectionProperty("OAuthGrantType");
             }
 
-            if (!AL.fM(connection.GetConnectionProperty("CallbackUrl")))
+            if (!AL.IsNullOrEmpty(connection.GetConnectionProperty("CallbackUrl")))
             {
                 Q = connection.GetConnectionProperty("CallbackUrl");
             }
@@ -618,8 +618,8 @@ namespace ceo190K {
             outputs.yh("OAuthAccessTokenUrl", m);
             outputs.yh("callbackurl", Q);
             outputs.yh("oauthversion", O);
-            ggK.z((IDataConnection)inputs.nn("connection"), outputs, d, c, w);
-            // The client id and secret are read back after ggK.z has filled them into the outputs.
+            OAuthClientCredentials.z((IDataConnection)inputs.nn("connection"), outputs, d, c, w);
+            // The client id and secret are read back after OAuthClientCredentials.z has filled them into the outputs.
             P = outputs.nX("client_id");
             j = outputs.nX("client_secret");
         }
@@ -633,36 +633,36 @@ namespace ceo190K {
         {
             Fn(inputs, outputs);
             Fl(inputs, outputs);
-            if (!AL.fM(inputs.nU("granttype")))
+            if (!AL.IsNullOrEmpty(inputs.nU("granttype")))
             {
                 F = inputs.nU("granttype");
             }
 
             outputs.yh("granttype", F);
             // OAuth 1.0 additionally needs a request token URL.
-            if (!AL.fM(O) && O.Equals("1.0") && AL.fM(t))
+            if (!AL.IsNullOrEmpty(O) && O.Equals("1.0") && AL.IsNullOrEmpty(t))
             {
                 throw OAuthErrors.E("GetOAuthAccessToken", "The OAuthRequestTokenURL must be specified when using OAuth version 1.0.");
             }
 
-            if (AL.fM(m))
+            if (AL.IsNullOrEmpty(m))
             {
                 throw OAuthErrors.E("GetOAuthAccessToken", "The OAuthAccessTokenURL must be specified.");
             }
 
             // Refresh requests use the separate refresh URL when one is set.
-            if ("REFRESH".Equals(F) && !AL.fM(X))
+            if ("REFRESH".Equals(F) && !AL.IsNullOrEmpty(X))
             {
                 outputs.yh("OAuthAccessTokenUrl", X);
             }
 
             // The client id and secret are required for every grant except PASSWORD.
-            if (!AL.tS(F, "PASSWORD") && (AL.fM(P) || AL.fM(j)))
+            if (!AL.EqualsIgnoreCase(F, "PASSWORD") && (AL.IsNullOrEmpty(P) || AL.IsNullOrEmpty(j)))
             {
                 throw OAuthErrors.E("GetOAuthAccessToken", "The OAuthClientId and OAuthClientSecret values must be specified.");
             }
 
-            if (!AL.fM(inputs.nU("authmode")))
+            if (!AL.IsNullOrEmpty(inputs.nU("authmode")))
             {
                 string authMode = inputs.nU("authmode");
                 // Any auth mode other than "web" (case-insensitive) is sent as "App".
@@ -676,27 +676,27 @@ namespace ceo190K {
                 }
             }
 
-            if (!AL.fM(inputs.nU("Verifier")))
+            if (!AL.IsNullOrEmpty(inputs.nU("Verifier")))
             {
                 outputs.yh("verifier", inputs.nU("Verifier"));
             }
 
-            if (!AL.fM(inputs.nU("AuthToken")))
+            if (!AL.IsNullOrEmpty(inputs.nU("AuthToken")))
             {
                 outputs.yh("AuthToken", inputs.nU("AuthToken"));
             }
 
-            if (!AL.fM(inputs.nU("AuthSecret")))
+            if (!AL.IsNullOrEmpty(inputs.nU("AuthSecret")))
             {
                 outputs.yh("AuthSecret", inputs.nU("AuthSecret"));
             }
 
-            if (!AL.fM(inputs.nU("CallbackUrl")))
+            if (!AL.IsNullOrEmpty(inputs.nU("CallbackUrl")))
             {
                 outputs.yh("CallbackUrl", inputs.nU("CallbackUrl"));
             }
 
-            if (!AL.fM(inputs.nU("State")))
+            if (!AL.IsNullOrEmpty(inputs.nU("State")))
             {
                 outputs.yh("State", inputs.nU("State"));
             }
@@ -747,7 +747,7 @@ namespace ceo190K {
             base.O = "2.0";
             SetEndpointUrls();
             K(outputs);
-            if (AL.tS(endpointVersion, "2.0")) {
+            if (AL.EqualsIgnoreCase(endpointVersion, "2.0")) {
                 k = outputs.nX("scope");
             } else {
                 a = resource;
@@ -772,25 +772,25 @@ namespace ceo190K {
         protected internal override void Fn(OperationContext inputs, OperationItem outputs)
         {
             IDataConnection connection = (IDataConnection)inputs.nn("connection");
-            if (!AL.fM(connection.GetConnectionProperty("AzureADResource")))
+            if (!AL.IsNullOrEmpty(connection.GetConnectionProperty("AzureADResource")))
             {
                 a = connection.GetConnectionProperty("AzureADResource");
             }
 
-            if (!AL.fM(connection.GetConnectionProperty(dkl)))
+            if (!AL.IsNullOrEmpty(connection.GetConnectionProperty(dkl)))
             {
                 V = connection.GetConnectionProperty(dkl);
             }
 
-            if (!AL.fM(connection.GetConnectionProperty(s)))
+            if (!AL.IsNullOrEmpty(connection.GetConnectionProperty(s)))
             {
                 // A set ADFS server switches every endpoint to the ADFS URLs in SetEndpointUrls.
-                I = AL.tg(connection.GetConnectionProperty(s), true);
+                I = AL.TrimSetting(connection.GetConnectionProperty(s), true);
             }
 
             // The URLs are rebuilt because the tenant or ADFS server may have changed since
             // construction.
-            if (!AL.fM(V))
+            if (!AL.IsNullOrEmpty(V))
             {
                 SetEndpointUrls();
             }
@@ -801,11 +801,11 @@ namespace ceo190K {
         protected internal override void Fl(OperationContext inputs, OperationItem outputs)
         {
             // A resource takes precedence, so a scope is sent only when no resource is set.
-            if (!AL.fM(a))
+            if (!AL.IsNullOrEmpty(a))
             {
                 outputs.yh("oauthparam:resource", a);
             }
-            else if (!AL.fM(k))
+            else if (!AL.IsNullOrEmpty(k))
             {
                 outputs.yh("oauthparam:scope", k);
             }
@@ -814,9 +814,9 @@ namespace ceo190K {
             outputs.yh("authscheme", "NONE");
             // The client credential grant cannot use the "common" tenant. On the 2.0 endpoint it
             // also uses the Graph default scope.
-            if (F != null && AL.tS(F, "CLIENT"))
+            if (F != null && AL.EqualsIgnoreCase(F, "CLIENT"))
             {
-                if (AL.tS(endpointVersion, "2.0"))
+                if (AL.EqualsIgnoreCase(endpointVersion, "2.0"))
                 {
                     outputs.yh("oauthparam:scope", "https://graph.microsoft.com/.default");
                     outputs.yh("other_options", " ");
@@ -837,8 +837,8 @@ namespace ceo190K {
 
         private void SetEndpointUrls()
         {
-            int endpointIndex = (AL.tS(endpointVersion, "2.0") ? 1 : 0);
-            if (!AL.fM(I))
+            int endpointIndex = (AL.EqualsIgnoreCase(endpointVersion, "2.0") ? 1 : 0);
+            if (!AL.IsNullOrEmpty(I))
             {
                 endpointIndex = 2;
                 if (!I.ToLower().StartsWith("http:") && !I.ToLower().StartsWith("https:"))
@@ -846,25 +846,25 @@ namespace ceo190K {
                     I = "https://" + I;
                 }
 
-                base.Y = AL.mb(U[endpointIndex], I);
-                base.m = AL.mb(Y[endpointIndex], I);
-                X = AL.mb(n[endpointIndex], I);
+                base.Y = AL.Format(U[endpointIndex], I);
+                base.m = AL.Format(Y[endpointIndex], I);
+                X = AL.Format(n[endpointIndex], I);
                 return;
             }
 
             if (!adminConsent)
             {
-                base.Y = AL.mb(U[endpointIndex], V);
+                base.Y = AL.Format(U[endpointIndex], V);
             }
             else
             {
                 // Admin consent replaces only the authorization URL. The token and refresh URLs
                 // stay on the normal endpoint.
-                base.Y = AL.mb(D, V);
+                base.Y = AL.Format(D, V);
             }
 
-            base.m = AL.mb(Y[endpointIndex], V);
-            X = AL.mb(n[endpointIndex], V);
+            base.m = AL.Format(Y[endpointIndex], V);
+            X = AL.Format(n[endpointIndex], V);
         }
         
         static AzureADOAuthFlow() {

@@ -20,7 +20,7 @@ namespace System.Data.CData.OAuthUtilities {
 		private string Token;
 		private string TokenSecret;
 		private string JwtAssertion;
-		private t JSObj;
+		private JsonTree JSObj;
 		private XmlEventReader XMLObjHandler;
 		private string Scope;
 		private byte[] StrPrivateKey;
@@ -72,11 +72,11 @@ namespace System.Data.CData.OAuthUtilities {
 
 		//Constructors
 		public OAuthUtils(OperationContext aConnection) {
-			JSObj = new t();
+			JSObj = new JsonTree();
 			XMLObjHandler = new XmlEventReader();
 			if(aConnection != null) {
 				m_Config = aConnection.qJ();
-				AL.OW(aConnection.qa(), m_Config, false);
+				AL.CopyAttributes(aConnection.qa(), m_Config, false);
 			}
 			InitializeOAuth();
 		}
@@ -108,13 +108,13 @@ namespace System.Data.CData.OAuthUtilities {
 			return m_Hashtable;
 		}
 		public int GetParamCount() {
-			return m_Hashtable.u();
+			return m_Hashtable.Size();
 		}
 		public string GetParamName(int index) {
-			return ((OAuthParameter)m_Hashtable.B(index)).W();
+			return ((OAuthParameter)m_Hashtable.Get(index)).GetName();
 		}
 		public string GetParamValue(int index) {
-			return ((OAuthParameter)m_Hashtable.B(index)).Q();
+			return ((OAuthParameter)m_Hashtable.Get(index)).GetValue();
 		}
 
 		public string GetLastResponse() {
@@ -307,10 +307,10 @@ namespace System.Data.CData.OAuthUtilities {
 		private int ContainsKeyValue(string key, bool isURL)
 		{
 			key = key.ToLower();
-			for(int i = 0; i < m_Hashtable.u(); i++)
+			for(int i = 0; i < m_Hashtable.Size(); i++)
 			{
-				OAuthParameter h = (OAuthParameter)m_Hashtable.B(i);
-				if( (h.u() == isURL) && (h.W().Equals(key)) ) {
+				OAuthParameter h = (OAuthParameter)m_Hashtable.Get(i);
+				if( (h.IsRequestParameter() == isURL) && (h.GetName().Equals(key)) ) {
 					return i;
 				}
 			}
@@ -320,7 +320,7 @@ namespace System.Data.CData.OAuthUtilities {
 
 		private void AddParamIfMissing(string key, string value)
 		{
-			if( ContainsKeyValue(key, true) < 0 && !AL.fM(value) ) {
+			if( ContainsKeyValue(key, true) < 0 && !AL.IsNullOrEmpty(value) ) {
 				m_Hashtable.Add(new OAuthParameter(key,value));
 			}
 		}
@@ -328,19 +328,19 @@ namespace System.Data.CData.OAuthUtilities {
 		//sort key=value pairs by key, then by value
 		private void SortParams(ObjectList list)
 		{
-			int count = list.u();
+			int count = list.Size();
 			for (int i = 0; i < count; i++)
 			{
 				for (int j = count - 1; j > i; j--)
 				{
-					string LH = (string)list.B(j - 1);
-					string RH = (string)list.B(j);
+					string LH = (string)list.Get(j - 1);
+					string RH = (string)list.Get(j);
 					string LHKey, LHValue, RHKey, RHValue;
 
 					int lhIndex = LH.IndexOf('=');
 					if(lhIndex != -1) {
-						LHKey = StringHelpers.V(LH, 0, lhIndex);
-						LHValue = StringHelpers.V(LH, lhIndex + 1);
+						LHKey = StringHelpers.Substring(LH, 0, lhIndex);
+						LHValue = StringHelpers.Substring(LH, lhIndex + 1);
 					}
 					else {
 						LHKey = LH;
@@ -349,8 +349,8 @@ namespace System.Data.CData.OAuthUtilities {
 
 					int rhIndex = RH.IndexOf('=');
 					if(rhIndex != -1) {
-						RHKey = StringHelpers.V(RH, 0, rhIndex);
-						RHValue = StringHelpers.V(RH, rhIndex + 1);
+						RHKey = StringHelpers.Substring(RH, 0, rhIndex);
+						RHValue = StringHelpers.Substring(RH, rhIndex + 1);
 					}
 					else {
 						RHKey = RH;
@@ -358,10 +358,10 @@ namespace System.Data.CData.OAuthUtilities {
 					}
 
 					if(lhIndex == -1) {
-						list.I(LH + "=", j - 1);
+						list.Set(LH + "=", j - 1);
 					}
 					if(rhIndex == -1) {
-						list.I(RH + "=", j);
+						list.Set(RH + "=", j);
 					}
 
 					bool isGreater;
@@ -371,8 +371,8 @@ namespace System.Data.CData.OAuthUtilities {
 						isGreater = ( string.CompareOrdinal(LHValue, RHValue) > 0 );
 					}
 					if (isGreater) {
-						list.I(RH, j - 1);
-						list.I(LH, j);
+						list.Set(RH, j - 1);
+						list.Set(LH, j);
 					}
 				}
 			}
@@ -380,7 +380,7 @@ namespace System.Data.CData.OAuthUtilities {
 
 		private void ParseKeyValue(string text, string separator, ObjectList list)
 		{
-			string[] kvpairs = AL.mA(text, separator);
+			string[] kvpairs = AL.Split(text, separator);
 			if (kvpairs != null)
 			{
 				for(int i = 0; i < kvpairs.Length; i++) {
@@ -398,8 +398,8 @@ namespace System.Data.CData.OAuthUtilities {
 
 			TextBuilder sb = new TextBuilder();
 
-			sb.lq(HttpMethod.ToUpper());  //needs to be uppercase
-			sb.lq('&');
+			sb.Append(HttpMethod.ToUpper());  //needs to be uppercase
+			sb.Append('&');
 			int index = URL.IndexOf("://");
 			if (index < 0) {
 				URL = "http://" + URL;
@@ -407,13 +407,13 @@ namespace System.Data.CData.OAuthUtilities {
 			}
 			index += 3;
 
-			string URIScheme = StringHelpers.V(URL, 0, index).ToLower();
+			string URIScheme = StringHelpers.Substring(URL, 0, index).ToLower();
 			if ( (!URIScheme.Equals("http://")) && (!URIScheme.Equals("https://")) ) {
 				throw OAuthErrors.E("OAuthException", "Invalid URL.", new object[0]);
 			}
-			sb.lq(EncodeParam(URIScheme, OauthVersion));
+			sb.Append(EncodeParam(URIScheme, OauthVersion));
 
-			URL = StringHelpers.V( URL, index );
+			URL = StringHelpers.Substring( URL, index );
 			index = URL.IndexOf('/');
 			if(index < 0){
 				index = URL.IndexOf('?');
@@ -421,50 +421,50 @@ namespace System.Data.CData.OAuthUtilities {
 			if (index < 0){
 				index = URL.Length;
 			}
-			string Hostname = StringHelpers.V(URL, 0, index).ToLower();
+			string Hostname = StringHelpers.Substring(URL, 0, index).ToLower();
 
 			if (Hostname.Length < 1) {
 				throw OAuthErrors.E("OAuthException", "Invalid URL.", new object[0]);
 			}
 
-			URL = (index < URL.Length) ? StringHelpers.V(URL, index) : "";
+			URL = (index < URL.Length) ? StringHelpers.Substring(URL, index) : "";
 			index = Hostname.IndexOf(':');
 			if (index > 0){
-				if ((URIScheme.Equals("http://") && StringHelpers.V(Hostname, (index+1)).Equals("80")) || 
-					(URIScheme.Equals("https://") && StringHelpers.V(Hostname, (index+1)).Equals("443")) ) {
-						Hostname = StringHelpers.V(Hostname, 0, index);
+				if ((URIScheme.Equals("http://") && StringHelpers.Substring(Hostname, (index+1)).Equals("80")) || 
+					(URIScheme.Equals("https://") && StringHelpers.Substring(Hostname, (index+1)).Equals("443")) ) {
+						Hostname = StringHelpers.Substring(Hostname, 0, index);
 				}
 			}
 
-			sb.lq(EncodeParam(Hostname, OauthVersion));
+			sb.Append(EncodeParam(Hostname, OauthVersion));
 			string  Path = "";
 
 			if (URL.Length > 0)
 			{
 				index = URL.IndexOf('?');
 				if (index < 0){
-					sb.lq(EncodeParam(URL, OauthVersion));
+					sb.Append(EncodeParam(URL, OauthVersion));
 				}else{
-					sb.lq(EncodeParam(StringHelpers.V(URL, 0, index), OauthVersion));
-					Path = StringHelpers.V(URL, (index+1));
+					sb.Append(EncodeParam(StringHelpers.Substring(URL, 0, index), OauthVersion));
+					Path = StringHelpers.Substring(URL, (index+1));
 				}
 			}
-			sb.lq('&');
+			sb.Append('&');
 
 			//Create a temporary list to encode
 			ObjectList alEncode = new ObjectList();
 
-			for (i=0; i<m_Hashtable.u(); i++)
+			for (i=0; i<m_Hashtable.Size(); i++)
 			{
-				OAuthParameter h = (OAuthParameter)m_Hashtable.B(i);
+				OAuthParameter h = (OAuthParameter)m_Hashtable.Get(i);
 				// Only parameters flagged by u() are signed, and realm is always left out. Values
 				// read from a response are stored with false as the third argument, so they never
 				// reach the base string.
-				if (h.u() && (!h.W().Equals("realm")) ) {
-					alEncode.Add(EncodeParam(h.W(), OauthVersion) + "=" + EncodeParam(h.Q(), OauthVersion) );
+				if (h.IsRequestParameter() && (!h.GetName().Equals("realm")) ) {
+					alEncode.Add(EncodeParam(h.GetName(), OauthVersion) + "=" + EncodeParam(h.GetValue(), OauthVersion) );
 				}
 			}
-			if( !( (AL.fM(DataForm)) || AL.fM(FormContentType) )) {
+			if( !( (AL.IsNullOrEmpty(DataForm)) || AL.IsNullOrEmpty(FormContentType) )) {
 				if(FormContentType.ToLower().Equals ("application/x-www-form-urlencoded")) {
 					if(Path.Length > 0) {
 						Path += "&";
@@ -479,31 +479,31 @@ namespace System.Data.CData.OAuthUtilities {
 				ParseKeyValue(Path, "&", form_hashtable);
 				ObjectList tempFormtable = new ObjectList();
 
-				for (i=0; i<form_hashtable.u(); i++)
+				for (i=0; i<form_hashtable.Size(); i++)
 				{
 					tempFormtable.Clear();
-					ParseKeyValue((string)form_hashtable.B(i), "=", tempFormtable); 
+					ParseKeyValue((string)form_hashtable.Get(i), "=", tempFormtable); 
 					//these are already encoded
-					if( tempFormtable.u() >= 1 ) {
+					if( tempFormtable.Size() >= 1 ) {
 						// Query and form pairs are taken as already encoded and are not encoded
 						// again. A pair with no '=' is signed with an empty value, as in "a=".
-						alEncode.Add((string)tempFormtable.B(0) + "=" + (tempFormtable.u() < 2 ? "" : (string)tempFormtable.B(1)));
+						alEncode.Add((string)tempFormtable.Get(0) + "=" + (tempFormtable.Size() < 2 ? "" : (string)tempFormtable.Get(1)));
 					}
 				}
 			}
-			if (alEncode.u() > 0)
+			if (alEncode.Size() > 0)
 			{
 				TextBuilder tempSB = new TextBuilder();
 				SortParams(alEncode);
-				for (i=0; i < alEncode.u(); i++) {
+				for (i=0; i < alEncode.Size(); i++) {
 					// '+' is turned into %20 after sorting, so a form-encoded space signs the same
 					// way as a percent-encoded one.
-					tempSB.lq(AL.Oy((string)alEncode.B(i), "+", "%20"));
-					if (i != (alEncode.u()-1)){
-						tempSB.lq('&');
+					tempSB.Append(AL.Replace((string)alEncode.Get(i), "+", "%20"));
+					if (i != (alEncode.Size()-1)){
+						tempSB.Append('&');
 					}
 				}
-				sb.lq(EncodeParam(tempSB.ToString(), OauthVersion));
+				sb.Append(EncodeParam(tempSB.ToString(), OauthVersion));
 			}
 			return sb.ToString();
 		}
@@ -521,11 +521,11 @@ namespace System.Data.CData.OAuthUtilities {
 			AddParamIfMissing("oauth_signature_method", GetSignatureMethod());
 			AddParamIfMissing("oauth_consumer_key", ConsumerKey);
 			AddOrUpdateParam("oauth_timestamp", ""+GenerateTimeStamp());
-			AddOrUpdateParam("oauth_nonce", AL.K());
+			AddOrUpdateParam("oauth_nonce", AL.NewNonce());
 
 			// '+' is protected as %2B before decoding so a literal plus in the secret survives
 			// into the key.
-			string EncodedTokenSecret = AL.tO(AL.fQ(TokenSecret.Replace("+", "%2B")), true);
+			string EncodedTokenSecret = AL.PercentEncode(AL.PercentDecode(TokenSecret.Replace("+", "%2B")), true);
 
 			//Do different things depending upon our signature method
 			if(SignatureMethod == PLAINTEXT) {
@@ -534,22 +534,22 @@ namespace System.Data.CData.OAuthUtilities {
 				AddParamIfMissing("oauth_signature", ConsumerSecret + "&" + EncodedTokenSecret);
 			}
 			else {
-				byte[] HttpString = AL.Qv(BuildSignatureBaseString(HttpMethod, URL));
+				byte[] HttpString = AL.Utf8Bytes(BuildSignatureBaseString(HttpMethod, URL));
 				if(SignatureMethod == HMAC_SHA1){
 	
-					byte[] SignatureString = AL.Qv(ConsumerSecret + "&" + EncodedTokenSecret);
+					byte[] SignatureString = AL.Utf8Bytes(ConsumerSecret + "&" + EncodedTokenSecret);
 	
 					try{
-						AddParamIfMissing("oauth_signature", AL.fN(HmacSha1.K(HashAlgorithm.Create("SHA1"), HmacSha1.j(HashAlgorithm.Create("SHA1"), SignatureString), HttpString)));
+						AddParamIfMissing("oauth_signature", AL.ToBase64(HmacSha1.ComputeMac(HashAlgorithm.Create("SHA1"), HmacSha1.PrepareKey(HashAlgorithm.Create("SHA1"), SignatureString), HttpString)));
 					}
 					catch(Exception) {
 						throw OAuthErrors.E("OAuthException", "Cryptographic packages not available, unable to compute HMAC.", new object[0]);
 					}
 				}
 				else if(SignatureMethod == HMAC_SHA256) {
-					byte[] SignatureString = AL.Qv(ConsumerSecret + "&" + EncodedTokenSecret);
+					byte[] SignatureString = AL.Utf8Bytes(ConsumerSecret + "&" + EncodedTokenSecret);
 					try {
-						AddParamIfMissing("oauth_signature", AL.fN(HmacSha1.K(HashAlgorithm.Create("SHA-256"), HmacSha1.j(HashAlgorithm.Create("SHA-256"), SignatureString), HttpString)));
+						AddParamIfMissing("oauth_signature", AL.ToBase64(HmacSha1.ComputeMac(HashAlgorithm.Create("SHA-256"), HmacSha1.PrepareKey(HashAlgorithm.Create("SHA-256"), SignatureString), HttpString)));
 					}
 					catch(Exception) {
 						throw OAuthErrors.E("OAuthException", "Cryptographic packages not available, unable to compute HMAC.", new object[0]);
@@ -567,12 +567,12 @@ namespace System.Data.CData.OAuthUtilities {
 						Signer.T(CertStore);
 						Signer.m(CertStoreType);
 						Signer.r(CertStorePassword);
-						Signer.V(AL.tN(CertSubject, "*"));
+						Signer.V(AL.DefaultIfEmpty(CertSubject, "*"));
 						Signer.j();
 						Signature = Signer.p();
 					}
 					try {
-						AddParamIfMissing("oauth_signature", AL.fN(Signature));
+						AddParamIfMissing("oauth_signature", AL.ToBase64(Signature));
 					}
 					catch(Exception) {
 						throw OAuthErrors.E("OAuthException", "Unable to set the oauth signature.", new object[0]);
@@ -586,7 +586,7 @@ namespace System.Data.CData.OAuthUtilities {
 			
 			if(accesstype==SIG_TYPE_HEADER)
 			{
-				sb.lq("OAuth ");
+				sb.Append("OAuth ");
 			}
 			else if(accesstype==SIG_TYPE_REQUEST)
 			{
@@ -596,21 +596,21 @@ namespace System.Data.CData.OAuthUtilities {
 			}
 			/*
 			Finally build our authentication string */
-			for (int i=0; i<m_Hashtable.u(); i++)
+			for (int i=0; i<m_Hashtable.Size(); i++)
 			{
-				OAuthParameter h = (OAuthParameter)m_Hashtable.B(i);
-				if(h.u())
+				OAuthParameter h = (OAuthParameter)m_Hashtable.Get(i);
+				if(h.IsRequestParameter())
 				{
-					sb.lq(h.W());
-					sb.lq(dbl_q);
-					sb.lq(EncodeParam(h.Q(), OauthVersion));
-					sb.lq(coma);
+					sb.Append(h.GetName());
+					sb.Append(dbl_q);
+					sb.Append(EncodeParam(h.GetValue(), OauthVersion));
+					sb.Append(coma);
 				}
 			}
 
 			/*
 			Strip off the last character, then return */
-			return StringHelpers.C(sb, 0, sb.T()-1);
+			return StringHelpers.Substring(sb, 0, sb.Length()-1);
 		}
 
 		private void Send2LeggedRequest(string URL, HttpRequestSettings HttpRequestObj, HttpExchange HttpPostData) {
@@ -647,7 +647,7 @@ namespace System.Data.CData.OAuthUtilities {
 			int index;
 			// The error is thrown straight away only when there is no body. Otherwise the body is
 			// parsed first so any returned token is kept, and the error is thrown at the end.
-			if (Error != null && AL.fM(strResp)) {
+			if (Error != null && AL.IsNullOrEmpty(strResp)) {
 				throw Error;
 			}
 			// Clears the request parameters. After a token call, only the parsed response values
@@ -657,22 +657,22 @@ namespace System.Data.CData.OAuthUtilities {
 			//JSON
 			if (strResp.StartsWith("{"))
 			{
-				JSObj.G();
+				JSObj.Reset();
 				JSObj.M(true);
 				JSObj.H("StringProcessingOptions=3");
-				JSObj.K(strResp);
-				JSObj.W("/");
-				for(int i = 0; i < JSObj.B(); i++)
+				JSObj.Parse(strResp);
+				JSObj.Select("/");
+				for(int i = 0; i < JSObj.MemberCount(); i++)
 				{
-					JSObj.W(JSObj.Y() + "/" + JSObj.S(i));
-					String Type = JSObj.T();
+					JSObj.Select(JSObj.SelectedPath() + "/" + JSObj.MemberName(i));
+					String Type = JSObj.NodeType();
 					//skip nulls
-					if(!AL.tS(Type, "NULL")) {
-						String Key = JSObj.m();
-						String Value = JSObj.k();
+					if(!AL.EqualsIgnoreCase(Type, "NULL")) {
+						String Key = JSObj.NodeName();
+						String Value = JSObj.NodeValue();
 						m_Hashtable.Add(new OAuthParameter(Key,Value, false));
 					}
-					JSObj.W("/");
+					JSObj.Select("/");
 				}
 
 			//XML
@@ -692,24 +692,24 @@ namespace System.Data.CData.OAuthUtilities {
 
 			//Plain old form encoded
 			}else{
-				strResp = AL.fQ(strResp);
+				strResp = AL.PercentDecode(strResp);
 				ObjectList HT = new ObjectList();
 				ParseKeyValue(strResp, "&", HT);
 
 				ObjectList TokenKVPairs = new ObjectList();
-				for (index=0; index<HT.u(); index++)
+				for (index=0; index<HT.Size(); index++)
 				{
 					TokenKVPairs.Clear();
-					string temp = (string)HT.B(index);
+					string temp = (string)HT.Get(index);
 					// The '=' must sit neither first nor last. "a=" falls through, giving key "a="
 					// and an empty value, and "=x" gives key "=x".
 					if((temp.IndexOf('=') > 0) && ( temp.IndexOf('=') < (temp.Length - 1) ) ) {
-						String x = StringHelpers.V(temp, 0,temp.IndexOf('='));
-						String y = StringHelpers.V(temp, temp.IndexOf('=')+1);
+						String x = StringHelpers.Substring(temp, 0,temp.IndexOf('='));
+						String y = StringHelpers.Substring(temp, temp.IndexOf('=')+1);
 						TokenKVPairs.Add(x);
 						TokenKVPairs.Add(y);
 					}else {
-						if(!AL.fM(temp))
+						if(!AL.IsNullOrEmpty(temp))
 						{
 							TokenKVPairs.Add(temp);
 							TokenKVPairs.Add("");
@@ -718,19 +718,19 @@ namespace System.Data.CData.OAuthUtilities {
 							TokenKVPairs.Add("");
 						}
 					}
-					m_Hashtable.Add(new OAuthParameter((string)TokenKVPairs.B(0),(string)TokenKVPairs.B(1), false) );
+					m_Hashtable.Add(new OAuthParameter((string)TokenKVPairs.Get(0),(string)TokenKVPairs.Get(1), false) );
 				}//for
 			}
-			for (int i = 0; i < m_Hashtable.u(); i++) {
-				OAuthParameter h = (OAuthParameter)m_Hashtable.B(i);
-				if(!h.u()) {
-					String x = h.W().ToLower();
+			for (int i = 0; i < m_Hashtable.Size(); i++) {
+				OAuthParameter h = (OAuthParameter)m_Hashtable.Get(i);
+				if(!h.IsRequestParameter()) {
+					String x = h.GetName().ToLower();
 					// Key matching ignores case, and both 1.0's oauth_token and 2.0's access_token
 					// fill Token.
 					if(x.Equals("oauth_token") || x.Equals("access_token") ) {
-						Token = h.Q();
+						Token = h.GetValue();
 					}else if (x.Equals("oauth_token_secret")) {
-						TokenSecret = h.Q();
+						TokenSecret = h.GetValue();
 					}
 				}
 			}
@@ -745,7 +745,7 @@ namespace System.Data.CData.OAuthUtilities {
 		public void AddOrUpdateParam(string key, string value) {
 			int index = ContainsKeyValue(key, true);
 			if (index >= 0) {
-				((OAuthParameter)m_Hashtable.B(index)).E(value);
+				((OAuthParameter)m_Hashtable.Get(index)).SetValue(value);
 			}
 			else {
 				m_Hashtable.Add(new OAuthParameter(key, value));
@@ -761,8 +761,8 @@ namespace System.Data.CData.OAuthUtilities {
 				for(int i=0;i< bytes.Length;i++){
 					string conv = bytes[i].ToString("x2");
 					if(conv.Length==1)
-						SB.lq('0');
-					SB.lq(conv);
+						SB.Append('0');
+					SB.Append(conv);
 				}
 				return SB.ToString();
 			}catch(Exception){
@@ -786,36 +786,36 @@ namespace System.Data.CData.OAuthUtilities {
 
 			if(UsingBasicAuth) {
 				// The Authorization header is cleared after the request.
-				HttpConfigObj.xS("Basic " + AL.fP(ConsumerKey + ":" + ConsumerSecret)); 
+				HttpConfigObj.xS("Basic " + AL.Utf8Base64(ConsumerKey + ":" + ConsumerSecret)); 
 			}
 			HttpPostData.S((IResponseEvents)new NullOAuthEventHandler());
-			if(!AL.fM(DataForm))
+			if(!AL.IsNullOrEmpty(DataForm))
 			{
 				HttpPostData.r(DataForm);
 				HttpConfigObj.xi(FormContentType);
 			}
 			if (Headers != null) {
-				KeyCursor HeaderKeys = Headers.N();
-				while (HeaderKeys.nM()) {
-					string Key = HeaderKeys.nd().ToString();
-					HttpConfigObj.A(Key, Headers.p(Key).ToString());
+				KeyCursor HeaderKeys = Headers.GetKeyCursor();
+				while (HeaderKeys.MoveNext()) {
+					string Key = HeaderKeys.Key().ToString();
+					HttpConfigObj.A(Key, Headers.Get(Key).ToString());
 				}
 			}
 
-			if (AL.fM(AccessTokenURL)) {
+			if (AL.IsNullOrEmpty(AccessTokenURL)) {
 				throw OAuthErrors.E("OAuthException", "No access token URL specified.", new object[0]);
 			}
 
 			//1.0
 			if(OauthVersion==OAUTH_VERSION_1)
 			{
-				if(!AL.fM(Verifier)) {
+				if(!AL.IsNullOrEmpty(Verifier)) {
 					AddParamIfMissing("oauth_verifier", Verifier);
 				}
-				if (AL.fM(ConsumerKey)) {
+				if (AL.IsNullOrEmpty(ConsumerKey)) {
 					throw OAuthErrors.E("OAuthException", "No client Id specified in ClientId property.", new object[0]);
 				}
-				if (AL.fM(ConsumerSecret)) {
+				if (AL.IsNullOrEmpty(ConsumerSecret)) {
 					throw OAuthErrors.E("OAuthException", "No client secret specified in ClientSecret property.", new object[0]);
 				}
 			}
@@ -843,7 +843,7 @@ namespace System.Data.CData.OAuthUtilities {
 					}
 
 					if(AccessTokenGrantType == AUTHORIZATIONCODE) {
-						if (AL.fM(Verifier)) {
+						if (AL.IsNullOrEmpty(Verifier)) {
 							throw OAuthErrors.E("OAuthException", "No AuthorizationCode specified.", new object[0]);
 						}
 					}
@@ -864,7 +864,7 @@ namespace System.Data.CData.OAuthUtilities {
 						}
 						if (AccessTokenGrantType != REFRESHTOKEN) {
 							AddParamIfMissing("code", Verifier);
-							if (AL.fM(CallbackURL)) {
+							if (AL.IsNullOrEmpty(CallbackURL)) {
 								// With no callback set, the out-of-band redirect URI is used. The
 								// same rule applies in GetAuthorizationURL.
 								AddParamIfMissing("redirect_uri", "urn:ietf:wg:oauth:2.0:oob");
@@ -872,7 +872,7 @@ namespace System.Data.CData.OAuthUtilities {
 								AddParamIfMissing("redirect_uri", CallbackURL);
 							}
 						} else {
-							if (AL.fM(RefreshToken)) {
+							if (AL.IsNullOrEmpty(RefreshToken)) {
 								throw OAuthErrors.E("OAuthException", "RefreshToken is required to refresh the access token.", new object[0]);
 							}
 							AddParamIfMissing("refresh_token", RefreshToken);
@@ -892,44 +892,44 @@ namespace System.Data.CData.OAuthUtilities {
 				}
 
 				ODataList<string> alSkipList = new ODataList<string>();
-				for (int i=0; i<m_Hashtable.u(); i++)
+				for (int i=0; i<m_Hashtable.Size(); i++)
 				{
-					OAuthParameter h = (OAuthParameter)m_Hashtable.B(i);
-					if(h.u())
+					OAuthParameter h = (OAuthParameter)m_Hashtable.Get(i);
+					if(h.IsRequestParameter())
 					{
-						string LHKey = EncodeParam(h.W(), OauthVersion);
-						sb.lq(LHKey);
-						sb.lq('=');
+						string LHKey = EncodeParam(h.GetName(), OauthVersion);
+						sb.Append(LHKey);
+						sb.Append('=');
 						string v; 
 						// ExtraParams is keyed by the encoded name. Its value replaces the stored
 						// one as-is, without encoding, and that key is then not appended a second
 						// time.
 						if (ExtraParams.ContainsKey(LHKey)) {
-							v = (String)ExtraParams.p(LHKey);
+							v = (String)ExtraParams.Get(LHKey);
 							alSkipList.Add(LHKey);
 						}
 						else {
-							v = EncodeParam(h.Q(), OauthVersion);
+							v = EncodeParam(h.GetValue(), OauthVersion);
 						}
-						sb.lq(v);
-						sb.lq('&');
+						sb.Append(v);
+						sb.Append('&');
 					}
 				}
 
-				KeyCursor dec = ExtraParams.N();
-				while( dec.nM() ) {
-					string key = (string)dec.nd();
+				KeyCursor dec = ExtraParams.GetKeyCursor();
+				while( dec.MoveNext() ) {
+					string key = (string)dec.Key();
 					if(!alSkipList.Contains(key)) {
-						sb.lq(key);
-						sb.lq('=');
-						sb.lq(ExtraParams.p(key));
-						sb.lq('&');
+						sb.Append(key);
+						sb.Append('=');
+						sb.Append(ExtraParams.Get(key));
+						sb.Append('&');
 					}
 				}
 
 				// Drops the trailing '&'. With no parameters, the body is empty.
-				if (sb.T() > 0) {
-					HttpPostData.r(StringHelpers.C(sb, 0, sb.T() - 1));
+				if (sb.Length() > 0) {
+					HttpPostData.r(StringHelpers.Substring(sb, 0, sb.Length() - 1));
 				}else {
 					HttpPostData.r("");
 				}
@@ -954,27 +954,27 @@ namespace System.Data.CData.OAuthUtilities {
 		public string GetAuthorizationString(string HttpMethod, string URL) {
 
 			TextBuilder sb = new TextBuilder();
-			if( (AccessType == SIG_TYPE_REQUEST) && !AL.fM(URL)) {
-				sb.lq(URL);
+			if( (AccessType == SIG_TYPE_REQUEST) && !AL.IsNullOrEmpty(URL)) {
+				sb.Append(URL);
 				// The separator is '?' unless the URL already has a query.
-				sb.lq(URL.IndexOf('?') < 0?'?':'&');
+				sb.Append(URL.IndexOf('?') < 0?'?':'&');
 			}
 			if (OauthVersion==OAUTH_VERSION_1)
 			{
-				sb.lq(BuildAuthorizationString(HttpMethod, URL, AccessType));
+				sb.Append(BuildAuthorizationString(HttpMethod, URL, AccessType));
 			}
 			else if (OauthVersion==OAUTH_VERSION_2)
 			{
 				if( AccessType == SIG_TYPE_REQUEST) {
-					sb.lq("access_token=");
-					sb.lq(EncodeParam(Token, OauthVersion));
+					sb.Append("access_token=");
+					sb.Append(EncodeParam(Token, OauthVersion));
 				}
 				else if(AccessType == SIG_TYPE_HEADER && TokenUseType == 0)
 				{
 					// Bearer mode discards the builder, and the token is sent unencoded.
 					sb = new TextBuilder();
-					sb.lq("Bearer ");
-					sb.lq(Token);
+					sb.Append("Bearer ");
+					sb.Append(Token);
 				}
 			}
 			return sb.ToString(); 
@@ -982,17 +982,17 @@ namespace System.Data.CData.OAuthUtilities {
 
 		public void RequestToken(string RequestTokenURL) {
 
-			if (AL.fM(ConsumerKey)) {
+			if (AL.IsNullOrEmpty(ConsumerKey)) {
 				throw OAuthErrors.E("OAuthException", "No client Id specified in ClientId property.", new object[0]);
 			}
-			if (AL.fM(ConsumerSecret)) {
+			if (AL.IsNullOrEmpty(ConsumerSecret)) {
 				throw OAuthErrors.E("OAuthException", "No client secret specified in ClientSecret property.", new object[0]);
 			}
-			if (AL.fM(RequestTokenURL)) {
+			if (AL.IsNullOrEmpty(RequestTokenURL)) {
 				throw OAuthErrors.E("OAuthException", "No request token URL specified.", new object[0]);
 			}
 
-			if (AL.fM(CallbackURL)) {
+			if (AL.IsNullOrEmpty(CallbackURL)) {
 				AddParamIfMissing("oauth_callback", "oob");
 			}else{
 				AddParamIfMissing("oauth_callback", CallbackURL);
@@ -1011,41 +1011,41 @@ namespace System.Data.CData.OAuthUtilities {
 
 		public string GetAuthorizationURL(string authorizationURL, OrderedNameMap extraParams) {
 
-			if (AL.fM(authorizationURL)) {
+			if (AL.IsNullOrEmpty(authorizationURL)) {
 				throw OAuthErrors.E("OAuthException", "No authorization URL specified.", new object[0]);
 			}
 
 			TextBuilder authURL = new TextBuilder();
-			authURL.lq(authorizationURL);
-			authURL.lq(authorizationURL.IndexOf('?') < 0?'?':'&');
+			authURL.Append(authorizationURL);
+			authURL.Append(authorizationURL.IndexOf('?') < 0?'?':'&');
 
 			//oAuth 1.0 and 2.0
-			if (extraParams.o() > 0)
+			if (extraParams.Size() > 0)
 			{
-				KeyCursor AKeys = extraParams.N();
-				while(AKeys.nM()) {
-					object Key = AKeys.nd();
-					string Value = (string)extraParams.p(Key);
+				KeyCursor AKeys = extraParams.GetKeyCursor();
+				while(AKeys.MoveNext()) {
+					object Key = AKeys.Key();
+					string Value = (string)extraParams.Get(Key);
 					// "fromresponse" is a placeholder replaced by the token obtained earlier.
 					if((Key.Equals("token") || Key.Equals("oauth_token")) && Value.Equals("fromresponse")) {
 						Value = Token;
 					}
-					authURL.lq(Key + "=");
-					authURL.lq(EncodeParam(Value, OauthVersion));
-					authURL.lq('&');
+					authURL.Append(Key + "=");
+					authURL.Append(EncodeParam(Value, OauthVersion));
+					authURL.Append('&');
 				}
 			}
 			else
 			{
 				if(OauthVersion==OAUTH_VERSION_1)
 				{
-					if (AL.fM(Token)) {
+					if (AL.IsNullOrEmpty(Token)) {
 						throw OAuthErrors.E("OAuthException", "No token specified in Token property.", new object[0]);
 					}
-					authURL.lq( "oauth_token=");
-					authURL.lq(EncodeParam(Token, OauthVersion));
+					authURL.Append( "oauth_token=");
+					authURL.Append(EncodeParam(Token, OauthVersion));
 				}else if(OauthVersion==OAUTH_VERSION_2) {
-					if (AL.fM(ConsumerKey)) {
+					if (AL.IsNullOrEmpty(ConsumerKey)) {
 						throw OAuthErrors.E("OAuthException", "No client Id specified in ClientId property.", new object[0]);
 					}
 					if( (AccessTokenGrantType != AUTHORIZATIONCODE) &&  (AccessTokenGrantType != IMPLICIT)  && 
@@ -1056,21 +1056,21 @@ namespace System.Data.CData.OAuthUtilities {
 					// The code grant asks for "code". Implicit and web_server both ask for
 					// "token".
 					AddParamIfMissing("response_type",((AccessTokenGrantType == AUTHORIZATIONCODE)  ? "code" : "token"));
-					if (AL.fM(CallbackURL)) {
+					if (AL.IsNullOrEmpty(CallbackURL)) {
 						AddParamIfMissing("redirect_uri","urn:ietf:wg:oauth:2.0:oob");
 					}else {
 						AddParamIfMissing("redirect_uri",CallbackURL);
 					}
 
-					for (int i=0; i<m_Hashtable.u(); i++)
+					for (int i=0; i<m_Hashtable.Size(); i++)
 					{
-						OAuthParameter h = (OAuthParameter)m_Hashtable.B(i);
-						if(h.u())
+						OAuthParameter h = (OAuthParameter)m_Hashtable.Get(i);
+						if(h.IsRequestParameter())
 						{
-							authURL.lq(EncodeParam(h.W(), OauthVersion));
-							authURL.lq('=');
-							authURL.lq(EncodeParam(h.Q(), OauthVersion));
-							authURL.lq('&');
+							authURL.Append(EncodeParam(h.GetName(), OauthVersion));
+							authURL.Append('=');
+							authURL.Append(EncodeParam(h.GetValue(), OauthVersion));
+							authURL.Append('&');
 						}
 					}
 				}
@@ -1078,7 +1078,7 @@ namespace System.Data.CData.OAuthUtilities {
 
 			// Removes the trailing '&', including the one added at 962 when no parameters follow.
 			if (authURL.ToString().EndsWith("&")) {
-				authURL.E(authURL.T() - 1);
+				authURL.SetLength(authURL.Length() - 1);
 			}
 			return authURL.ToString();
 		}
@@ -1093,26 +1093,26 @@ namespace System.Data.CData.OAuthUtilities {
 			HttpExchange HttpPostData = new HttpExchange(HttpConfigObj);
 
 			TextBuilder sb = new TextBuilder();
-			String data = ("grant_type=password&username=" + AL.ff(UN)+"&password=" + AL.ff(PW)+ ( (AL.fM(scope)) ? "" : ("&scope="+AL.ff(scope))));
-			sb.lq(data);
+			String data = ("grant_type=password&username=" + AL.EscapeUrl(UN)+"&password=" + AL.EscapeUrl(PW)+ ( (AL.IsNullOrEmpty(scope)) ? "" : ("&scope="+AL.EscapeUrl(scope))));
+			sb.Append(data);
 
 			if(UsingBasicAuth) {
-				HttpConfigObj.xS("Basic " + AL.fP(this.ConsumerKey + ":" + this.ConsumerSecret));
+				HttpConfigObj.xS("Basic " + AL.Utf8Base64(this.ConsumerKey + ":" + this.ConsumerSecret));
 			} else{
-				if(!AL.fM(this.ConsumerKey)) {
+				if(!AL.IsNullOrEmpty(this.ConsumerKey)) {
 					// client_id and client_secret are encoded like username, password and
 					// scope.
-					sb.lq("&client_id=").lq(AL.ff(this.ConsumerKey));
+					sb.Append("&client_id=").Append(AL.EscapeUrl(this.ConsumerKey));
 				}
-				if(!AL.fM(this.ConsumerSecret)) {
-					sb.lq("&client_secret=").lq(AL.ff(this.ConsumerSecret));
+				if(!AL.IsNullOrEmpty(this.ConsumerSecret)) {
+					sb.Append("&client_secret=").Append(AL.EscapeUrl(this.ConsumerSecret));
 				}
 			}
 
-			KeyCursor Iter = extraParams.N();
-			while(Iter.nM()) {
-				String Key = (String)Iter.nd();
-				sb.lq("&" + Key + "=" + AL.ff((string)extraParams.p(Key)));
+			KeyCursor Iter = extraParams.GetKeyCursor();
+			while(Iter.MoveNext()) {
+				String Key = (String)Iter.Key();
+				sb.Append("&" + Key + "=" + AL.EscapeUrl((string)extraParams.Get(Key)));
 			}
 			HttpPostData.r(sb.ToString());
 			HttpConfigObj.xi("application/x-www-form-urlencoded");
@@ -1159,16 +1159,16 @@ namespace System.Data.CData.OAuthUtilities {
 			// 1.0 and 2.0 use different percent-encoders, so the same value may encode differently
 			// per version.
 			if (version == OAUTH_VERSION_1) {
-				return AL.fO(value);
+				return AL.PercentEncode(value);
 			}
-			return AL.ff(value);
+			return AL.EscapeUrl(value);
 		}
 	} //ends OAuthUtils
 
 	/// <summary>
 	/// Receives the request's events and ignores every one of them.
 	/// </summary>
-	internal sealed class NullOAuthEventHandler : IResponseEvents, j {
+	internal sealed class NullOAuthEventHandler : IResponseEvents, IResponseLevelEnd {
 
 		public void l(int code, string text) {
 		}

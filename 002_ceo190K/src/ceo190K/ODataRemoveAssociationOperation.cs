@@ -1,14 +1,14 @@
 namespace ceo190K {
 	using System;
 	using EvdeFen.Sql;
-	internal class Vjd : ODataRequestBuilder, IOperation, IItemSink {
+	internal class ODataRemoveAssociationOperation : ODataRequestBuilder, IOperation, IItemSink {
 		public void R(OperationContext context) {
 			this.L(context);
 			this.A(context);
 		}
 		public void A(OperationContext context) {
 			string fromTable = dcy.nU("fromtable");
-			ColumnInfo[] columns = QueryHelpers.j((IDataConnection)ddd, fromTable);
+			ColumnInfo[] columns = QueryHelpers.GetColumns((IDataConnection)ddd, fromTable);
 			string fromKeyType = "";
 			string toKeyType = "";
 			string refTable = "";
@@ -24,29 +24,29 @@ namespace ceo190K {
 					fromKeyType = columns[index].GetExtraInfo("other:internaldatatype");
 				}
 				else {
-					check = !AL.tH(columns[index].GetExtraInfo("other:isnavigation"), false) || !AL.tS(columns[index].GetExtraInfo("other:internalcolumnname"), navProperty);
+					check = !AL.ParseBool(columns[index].GetExtraInfo("other:isnavigation"), false) || !AL.EqualsIgnoreCase(columns[index].GetExtraInfo("other:internalcolumnname"), navProperty);
 					if (!check) {
 						refTable = columns[index].GetExtraInfo("other:navgationreftable");
-						isCollection = AL.tH(columns[index].GetExtraInfo("other:naviscollection"), false);
+						isCollection = AL.ParseBool(columns[index].GetExtraInfo("other:naviscollection"), false);
 					}
 				}
 			}
 
-			check = !AL.fM(refTable);
+			check = !AL.IsNullOrEmpty(refTable);
 			if (!check) {
 				throw new OperationException("500", "Unable to remove an association on [" + navProperty + "]. Could not identify a matching EntitySet to reference the existing entity from.");
 			}
 
-			check = !AL.fM(X);
+			check = !AL.IsNullOrEmpty(X);
 			if (!check) {
 				X = w.nX("url");
 			}
 
 			refSetUrl = ODataRequestBuilder.A(X, refTable, context, dfp);
 			fromSetUrl = ODataRequestBuilder.A(X, fromTable, context, dfp);
-			check = AL.fM(refTable);
+			check = AL.IsNullOrEmpty(refTable);
 			if (!check) {
-				columns = QueryHelpers.j((IDataConnection)ddd, refTable);
+				columns = QueryHelpers.GetColumns((IDataConnection)ddd, refTable);
 				for (int index = 0; index < columns.Length; index++) {
 					check = !columns[index].GetIsKey();
 					if (!check) {
@@ -59,7 +59,7 @@ namespace ceo190K {
 			convertToGmt = ddd.eP("convertdatetimetogmt", false) ? ddd.eP("convertdatetimetogmt", false) : ddd.eP("ConvertToGMT", false);
 			version = W();
 			w.yh("odataversion", W().ToString().Replace(',', '.'));
-			T(w, QueryHelpers.Y(context, fromTable, false));
+			T(w, QueryHelpers.FindTable(context, fromTable, false));
 			w.yh("sourceid", fromSetUrl + "(" + ODataLiterals.H(fromKeyType, context.nU("fromid"), version, "", convertToGmt, f(), I(), this.Q(), "", true) + ")/");
 			w.yh("destinationentityset", navProperty);
 			check = !isCollection || !(version < 4d);

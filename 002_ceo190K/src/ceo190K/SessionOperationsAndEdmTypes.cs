@@ -16,7 +16,7 @@ namespace ceo190K {
 
       // The login body is a JSON object built by formatting the three context values. The outer
       // braces are added here, not in the format string.
-      n(context, "{" + AL.mb("\"CompanyDB\": \"{0}\", \"UserName\": \"{1}\", \"Password\": \"{2}\"", new string[] { AL.fv(context.nU("companydb")), AL.fv(context.nU("user")), AL.fv(context.nU("password")) }) + "}", "POST", url, null, false, true);
+      n(context, "{" + AL.Format("\"CompanyDB\": \"{0}\", \"UserName\": \"{1}\", \"Password\": \"{2}\"", new string[] { AL.EscapeJson(context.nU("companydb")), AL.EscapeJson(context.nU("user")), AL.EscapeJson(context.nU("password")) }) + "}", "POST", url, null, false, true);
 
       // Every cookie set by the login call is stored as "key=value" lines joined with CRLF, with
       // no leading separator. The logout and other calls in the same context read them back from
@@ -24,9 +24,9 @@ namespace ceo190K {
       TextBuilder cookies = new TextBuilder();
       OrderedNameMap cookieStore = T.k();
 
-      for (KeyCursor keys = cookieStore.N(); keys.nM(); ) {
-        String key = (String) keys.nd();
-        cookies.lq(((cookies.T() > 0) ? "\r\n" : "")).lq(key + "=" + cookieStore.p(key));
+      for (KeyCursor keys = cookieStore.GetKeyCursor(); keys.MoveNext(); ) {
+        String key = (String) keys.Key();
+        cookies.Append(((cookies.Length() > 0) ? "\r\n" : "")).Append(key + "=" + cookieStore.Get(key));
       }
       context.Ul("cookies", cookies.ToString());
 
@@ -80,8 +80,8 @@ namespace ceo190K {
       // Only the property named MessageLanguage.asi is remapped. For any other property, or when the map has no
       // value, the input value is returned unchanged.
       if (name.Equals(MessageLanguage.asi)) {
-        string mapped = valueMap.E(value);
-        if(!AL.fM(mapped)) {
+        string mapped = valueMap.Get(value);
+        if(!AL.IsNullOrEmpty(mapped)) {
           result = mapped;
         }
       }
@@ -210,7 +210,7 @@ namespace ceo190K {
 }
 
 namespace ceo190K {
-  internal class ResponseStreamHandler : IResponseEvents, j, bL {
+  internal class ResponseStreamHandler : IResponseEvents, IResponseLevelEnd, ICharSink {
     IResponseReader reader = null;
     HttpExchange parser = null;
     string charset = "utf-8";
@@ -228,9 +228,9 @@ namespace ceo190K {
       reader = a;
       parser = e;
       parser.S(this);
-      if (!AL.fM(f)) {
-        requiredHeader = StringHelpers.V(f, 0, f.IndexOf(':'));
-        requiredValue = StringHelpers.V(f, f.IndexOf(':') + 1).Trim();
+      if (!AL.IsNullOrEmpty(f)) {
+        requiredHeader = StringHelpers.Substring(f, 0, f.IndexOf(':'));
+        requiredValue = StringHelpers.Substring(f, f.IndexOf(':') + 1).Trim();
         headerMatched = false;
       }
     }
@@ -271,25 +271,25 @@ namespace ceo190K {
     }
 
     public void M(string name, string value) {
-      if (StringHelpers.I(name, "Content-Type")) {
+      if (StringHelpers.EqualsIgnoreCase(name, "Content-Type")) {
         value = value.ToLower();
         // The check is "> 0", not ">= 0", so a value that begins with "charset=" is ignored.
         // Example: "application/json; charset=utf-8 ;x" gives "utf-8".
         if (value.IndexOf("charset=") > 0) {
-          charset = StringHelpers.V(value, value.IndexOf("charset=") + 8);
+          charset = StringHelpers.Substring(value, value.IndexOf("charset=") + 8);
           // The cut at a space happens before the cut at ';', and a separator at index 0 is not
           // cut. So the charset value must not start with a space or ';'.
           if (charset.IndexOf(' ') > 0) {
-            charset = StringHelpers.V(charset, 0, charset.IndexOf(' '));
+            charset = StringHelpers.Substring(charset, 0, charset.IndexOf(' '));
           }
           if (charset.IndexOf(';') > 0) {
-            charset = StringHelpers.V(charset, 0, charset.IndexOf(';'));
+            charset = StringHelpers.Substring(charset, 0, charset.IndexOf(';'));
           }
         }
         reader.at(charset);
         reader.ai(value);
       }
-      else if (StringHelpers.I(name, "OData-Version") || StringHelpers.I(name, "DataServiceVersion")) {
+      else if (StringHelpers.EqualsIgnoreCase(name, "OData-Version") || StringHelpers.EqualsIgnoreCase(name, "DataServiceVersion")) {
         try {
           reader.aU(value);
         }
@@ -299,7 +299,7 @@ namespace ceo190K {
       }
       // The name is compared case-sensitively and the value exactly. Content-Type is lowercased
       // above, so a required Content-Type value must be given in lower case to match.
-      if (!AL.fM(requiredHeader)) {
+      if (!AL.IsNullOrEmpty(requiredHeader)) {
         if (name.Equals(requiredHeader)) {
           if (requiredValue.Equals(value)) {
             headerMatched = true;
@@ -341,7 +341,7 @@ namespace ceo190K {
           // Content-Type header left in place. A later header cannot change it.
           decoder = new CharsetDecoder(charset, this);
         }
-        decoder.m(buffer, 0, length);
+        decoder.Decode(buffer, 0, length);
         // The parser is only driven while the reader does not report itself done.
         if (!reader.ga()) {
           parser.j();
