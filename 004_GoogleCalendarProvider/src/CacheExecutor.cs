@@ -79,17 +79,17 @@ namespace GoogleCalendarProvider
 
 			if (awj && !E.il(FeatureFlag.Cache))
 			{
-				throw ErrorFactory.Create("CacheStatement", "The provider does not allow the {0} operation.", "CACHE");
+				throw ErrorFactory.T("CacheStatement", "The provider does not allow the {0} operation.", "CACHE");
 			}
 
 			if (awf == null)
 			{
-				throw ErrorFactory.Create("ExecutionException", "Invalid query [{0}].", "<NULL>");
+				throw ErrorFactory.T("ExecutionException", "Invalid query [{0}].", "<NULL>");
 			}
 
 			if (awf.GetCache() == null)
 			{
-				throw ErrorFactory.Create("ExecutionException", "Invalid query [{0}].", awf.GetOriginal());
+				throw ErrorFactory.T("ExecutionException", "Invalid query [{0}].", awf.GetOriginal());
 			}
 
 			SqlCacheStatement cacheStatement = awf.GetCache();
@@ -101,23 +101,23 @@ namespace GoogleCalendarProvider
 				{
 					return;
 				}
-				throw ErrorFactory.Create("ExecutionException", "Invalid query [{0}].", awf.GetOriginal());
+				throw ErrorFactory.T("ExecutionException", "Invalid query [{0}].", awf.GetOriginal());
 			}
 
 			if ((!(statement is SqlGetDeletedStatement)) && ((!(statement is SqlSelectStatement)) || ((SqlSelectStatement) statement).GetTables().Size() != 1 || (statement is SqlSelectIntoStatement)))
 			{
-				throw ErrorFactory.Create("ExecutionException", "Unsupported cache query: {0}", SqlExecutor.D().Build(statement));
+				throw ErrorFactory.T("ExecutionException", "Unsupported cache query: {0}", SqlExecutor.D().Build(statement));
 			}
 			else
 			{
 				if (this.Options.y < 1)
 				{
-					throw new Exception(ErrorFactory.Format("Invalid batch size: [{0}]", this.Options.y));
+					throw new Exception(ErrorFactory.D("Invalid batch size: [{0}]", this.Options.y));
 				}
 
 				if (this.Options.b && this.Options.i < -1)
 				{
-					throw new Exception(ErrorFactory.Format("Invalid transaction size: [{0}]", this.Options.i));
+					throw new Exception(ErrorFactory.D("Invalid transaction size: [{0}]", this.Options.i));
 				}
 			}
 		}
@@ -147,7 +147,7 @@ namespace GoogleCalendarProvider
 				this.dataAccess = GetActiveTransaction(transactionId);
 				if (this.dataAccess == null)
 				{
-					throw ErrorFactory.Create("ExecutionException", "The transaction [{0}] does not exist.", transactionId);
+					throw ErrorFactory.T("ExecutionException", "The transaction [{0}] does not exist.", transactionId);
 				}
 			}
 		}
@@ -198,7 +198,7 @@ namespace GoogleCalendarProvider
 									}
 									else
 									{
-										throw ErrorFactory.Create("CacheStatement", "Unsupported cache query: {0}", SqlExecutor.D().Build(cacheStatementToExecute.GetCacheStatement()));
+										throw ErrorFactory.T("CacheStatement", "Unsupported cache query: {0}", SqlExecutor.D().Build(cacheStatementToExecute.GetCacheStatement()));
 									}
 								}
 							}
@@ -360,7 +360,7 @@ namespace GoogleCalendarProvider
 		{
 			if (StringUtil.md(transactionId))
 			{
-				throw ErrorFactory.Create("ExecutionException", "Transaction Id was missing.");
+				throw ErrorFactory.T("ExecutionException", "Transaction Id was missing.");
 			}
 
 			lock(openTransactions) 
@@ -369,7 +369,7 @@ namespace GoogleCalendarProvider
 
 				if (openTransactions.ContainsKey(transactionKey))
 				{
-					throw ErrorFactory.Create("ExecutionException", "Transaction [{0}] is already open.", transactionId);
+					throw ErrorFactory.T("ExecutionException", "Transaction [{0}] is already open.", transactionId);
 				}
 
 				var dataPlugin1 = this.E.hV(true);
@@ -391,7 +391,7 @@ namespace GoogleCalendarProvider
 		{
 			if (StringUtil.md(transactionId))
 			{
-				throw ErrorFactory.Create("ExecutionException", "Transaction Id was missing.");
+				throw ErrorFactory.T("ExecutionException", "Transaction Id was missing.");
 			}
 			IDataAccess activeTransaction;
 			String floorKey;
@@ -401,7 +401,7 @@ namespace GoogleCalendarProvider
 					activeTransaction = openTransactions.D(floorKey);
 				} 
 				else {
-					throw ErrorFactory.Create("ExecutionException", "The transaction [{0}] does not exist.", transactionId);
+					throw ErrorFactory.T("ExecutionException", "The transaction [{0}] does not exist.", transactionId);
 				}
 
 				activeTransaction.CommitTransaction();
@@ -423,7 +423,7 @@ namespace GoogleCalendarProvider
 		{
 			if (StringUtil.md(transactionId))
 			{
-				throw ErrorFactory.Create("ExecutionException", "Transaction Id was missing.");
+				throw ErrorFactory.T("ExecutionException", "Transaction Id was missing.");
 			}
 			IDataAccess activeTransaction;
 			String floorKey;
@@ -433,7 +433,7 @@ namespace GoogleCalendarProvider
 					activeTransaction = openTransactions.D(floorKey);
 				} 
 				else {
-					throw ErrorFactory.Create("ExecutionException", "The transaction [{0}] does not exist.", transactionId);
+					throw ErrorFactory.T("ExecutionException", "The transaction [{0}] does not exist.", transactionId);
 				}
 
 				activeTransaction.RollbackTransaction();

@@ -287,7 +287,7 @@ namespace GoogleCalendarProvider
 					string key = "LicenseException";
 					string format = "Error reading registry: {0}";
 					object[] args = new object[]{ex.Message};
-					throw ErrorFactory.Create(key, format, args);
+					throw ErrorFactory.T(key, format, args);
 				}
 				catch (Exception)
 				{
@@ -477,7 +477,7 @@ namespace GoogleCalendarProvider
 				string key = "LicenseException:" + code;
 				string format = message;
 				object[] args = new object[]{product, site, email, code, nodeId};
-				throw ErrorFactory.Create(key, format, args);
+				throw ErrorFactory.T(key, format, args);
 			}
 			// Strips dashes, forces a leading 'X', and regroups the first 19 characters in fives
 			// before appending a masked tail. For example, "ABCDEFGHIJ" becomes

@@ -882,7 +882,7 @@ namespace GoogleCalendarProvider
                     String url = b.bb("url");
                     if ((url != null) && !(url.ToLower().StartsWith("http://") || url.ToLower().StartsWith("https://")))
                     {
-                        throw ErrorFactory.Create("HttpException", "The url must begin with http:// or https://", new object[0]);
+                        throw ErrorFactory.F("HttpException", "The url must begin with http:// or https://", new object[0]);
                     }
                     return url;
                 }

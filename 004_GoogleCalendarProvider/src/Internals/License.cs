@@ -8,7 +8,7 @@ namespace GoogleCalendarProvider {
 	/// </summary>
 	internal static class LicenseKeyStore {
 		private static Exception NoLicense() {
-			return ErrorFactory.Create("LicenseException", "No valid license is installed for this product.");
+			return ErrorFactory.T("LicenseException", "No valid license is installed for this product.");
 		}
 
 		public static bool IsValidOemKey(string key) { return false; }
@@ -33,7 +33,7 @@ namespace GoogleCalendarProvider {
 	/// </summary>
 	internal class LicenseHelper {
 		private static Exception Refused() {
-			return ErrorFactory.Create("LicenseException", "License data cannot be read.");
+			return ErrorFactory.T("LicenseException", "License data cannot be read.");
 		}
 
 		public static string GetNodeId() { return ""; }
@@ -54,7 +54,7 @@ namespace GoogleCalendarProvider {
 
 	/// <summary>Turns licence text into licence data; the data is hidden, so it refuses.</summary>
 	internal static class KeyEncoder {
-		public static byte[] a(string text) { throw ErrorFactory.Create("LicenseException", "License data cannot be read."); }
+		public static byte[] a(string text) { throw ErrorFactory.T("LicenseException", "License data cannot be read."); }
 	}
 
 	/// <summary>Compares two public keys byte by byte.</summary>
