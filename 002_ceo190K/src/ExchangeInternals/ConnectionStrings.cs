@@ -2,11 +2,11 @@ using System.Text;
 
 namespace ceo190K {
 	/// <summary>One key=value pair of a connection string: r is the key, E the value.</summary>
-	internal sealed class ConnectionStringPair {
+	internal sealed class CC {
 		public string r;
 		public string E;
 
-		public ConnectionStringPair(string key, string value) {
+		public CC(string key, string value) {
 			r = key;
 			E = value;
 		}
@@ -17,15 +17,15 @@ namespace ceo190K {
 	/// quoted with ' or ", a doubled quote inside standing for one; unquoted values are trimmed.
 	/// A part without '=' or without a key is skipped.
 	/// </summary>
-	internal sealed class ConnectionStringReader {
+	internal sealed class CL {
 		private readonly string text;
 		private int pos;
 
-		public ConnectionStringReader(string text) {
+		public CL(string text) {
 			this.text = text ?? "";
 		}
 
-		public ConnectionStringPair K() {
+		public CC K() {
 			while (pos < text.Length) {
 				int eq = text.IndexOf('=', pos);
 				int semi = text.IndexOf(';', pos);
@@ -41,7 +41,7 @@ namespace ceo190K {
 				pos = eq + 1;
 				string value = ReadValue();
 				if (key.Length > 0) {
-					return new ConnectionStringPair(key, value);
+					return new CC(key, value);
 				}
 			}
 			return null;

@@ -72,8 +72,8 @@ namespace System.Data.CData.Exchange {
 				// strings without the key skip parsing entirely.
 				if (!AL.IsNullOrEmpty(connectionString) && connectionString.IndexOf("OEMKey", StringComparison.CurrentCultureIgnoreCase) > -1)
 				{
-					ConnectionStringReader cL = new ConnectionStringReader(connectionString);
-					ConnectionStringPair cC;
+					CL cL = new CL(connectionString);
+					CC cC;
 					while ((cC = cL.K()) != null)
 					{
 						if (AL.EqualsIgnoreCase("OEMKey", cC.r))

@@ -68,12 +68,12 @@ namespace System.Data.CData.Exchange {
                     string key = prop.ToLowerInvariant();
                     object value;
                     if (ShouldSerialize(key) && TryGetValue(key, out value)) {
-                        ConnectionStringReader.Append(connectionString, key, value == null ? null : System.Convert.ToString(value, CultureInfo.InvariantCulture));
+                        CL.Append(connectionString, key, value == null ? null : System.Convert.ToString(value, CultureInfo.InvariantCulture));
                     }
                 }
                 foreach (string key in undocumentedNames) {
                     if (UndocumentedProperties.ContainsKey(key)) {
-                        ConnectionStringReader.Append(connectionString, key, UndocumentedProperties[key]);
+                        CL.Append(connectionString, key, UndocumentedProperties[key]);
                     }
                 }
                 return connectionString.ToString();
@@ -83,11 +83,11 @@ namespace System.Data.CData.Exchange {
                     base.ConnectionString = value;
                     return;
                 }
-                ConnectionStringReader reader = new ConnectionStringReader(value);
+                CL reader = new CL(value);
                 System.Text.StringBuilder normalized = new System.Text.StringBuilder();
-                ConnectionStringPair pair;
+                CC pair;
                 while ((pair = reader.K()) != null) {
-                    ConnectionStringReader.Append(normalized, pair.r, pair.E);
+                    CL.Append(normalized, pair.r, pair.E);
                 }
                 base.ConnectionString = normalized.ToString();
             }
