@@ -74,6 +74,9 @@ namespace ceo190K {
 		public static bool EqualsIgnoreCase(string a, string b) {
 			return string.Equals(a, b, StringComparison.OrdinalIgnoreCase);
 		}
+		/// <summary>IsNullOrEmpty and EqualsIgnoreCase under the names the OEMKey check of ExchangeConnection calls.</summary>
+		public static bool fM(string value) { return IsNullOrEmpty(value); }
+		public static bool tS(string a, string b) { return EqualsIgnoreCase(a, b); }
 		public static string DefaultIfEmpty(string value, string defaultValue) {
 			return IsNullOrEmpty(value) ? defaultValue : value;
 		}

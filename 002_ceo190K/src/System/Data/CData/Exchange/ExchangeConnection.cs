@@ -70,13 +70,13 @@ namespace System.Data.CData.Exchange {
 			{
 				// This cheap case-insensitive substring test runs before the string is parsed, so
 				// strings without the key skip parsing entirely.
-				if (!AL.IsNullOrEmpty(connectionString) && connectionString.IndexOf("OEMKey", StringComparison.CurrentCultureIgnoreCase) > -1)
+				if (!AL.fM(connectionString) && connectionString.IndexOf("OEMKey", StringComparison.CurrentCultureIgnoreCase) > -1)
 				{
 					CL cL = new CL(connectionString);
 					CC cC;
 					while ((cC = cL.K()) != null)
 					{
-						if (AL.EqualsIgnoreCase("OEMKey", cC.r))
+						if (AL.tS("OEMKey", cC.r))
 						{
 							string dQ = cC.E;
 							if (dQ != null)
@@ -439,7 +439,7 @@ namespace System.Data.CData.Exchange {
 				else
 				{
 					string oEMKey = w.GetConnectionProperty("OEMKey");
-					if (!AL.IsNullOrEmpty(oEMKey))
+					if (!AL.fM(oEMKey))
 					{
 						// A rejected OEM key falls back to the same runtime key check used when no
 						// OEM key is set.
