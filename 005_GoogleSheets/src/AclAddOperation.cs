@@ -25,9 +25,9 @@ namespace GoogleSheets
 			string scopetype;
 			RssDataQuery xpath;
 			
-			if(Util.s())
+			if(ErrorContext.s())
 			{
-				Util.OU(l, null);
+				ErrorContext.OU(l, null);
 			}
 			agt = l;
 			// The token is fetched before the inputs are checked, so a missing id or scope still
@@ -38,13 +38,13 @@ namespace GoogleSheets
 			scope = l.HY("scope");
 			type = l.HY("type");
 			role = l.HY("role");
-			sendemails = Util.Ys(l.HY("sendemails"), true);
-			if( (Util.fY(id))  ||  (Util.fY(scope)) )
+			sendemails = ErrorContext.Ys(l.HY("sendemails"), true);
+			if( (ErrorContext.fY(id))  ||  (ErrorContext.fY(scope)) )
 				throw ApiErrorFactory.Create("DocsACLAddException", "The Id and scope must be specified.");
 			
 			// Null role or type becomes an empty string before lowercasing, so ToLower never sees
 			// null; the defaults listed in the description are not applied here.
-			scopetype = BuildAclEntryXml(Util.YI(role, "").ToLower(), scope, Util.YI(type, "").ToLower());
+			scopetype = BuildAclEntryXml(ErrorContext.YI(role, "").ToLower(), scope, ErrorContext.YI(type, "").ToLower());
 			// The id is cut at its last slash; for an input with no slash, LastIndexOf returns -1
 			// and the result depends on how StringHelper.SubstringFrom handles that.
 			string parentid = StringHelper.SubstringFrom(id, id.LastIndexOf("/"));
@@ -62,7 +62,7 @@ namespace GoogleSheets
 			}
 			catch (ApiException ex)
 			{
-				if(!Util.fY(acl))
+				if(!ErrorContext.fY(acl))
 				{
 					throw new ParameterMissingException(acl);
 				}

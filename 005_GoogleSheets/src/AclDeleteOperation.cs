@@ -18,19 +18,19 @@ namespace GoogleSheets
 			string titleValue;
 			string uri;
 			string acl;
-			if(Util.s())
+			if(ErrorContext.s())
 			{
-				Util.OU(l, null);
+				ErrorContext.OU(l, null);
 			}
 			agt = l;
 			s = GetAuthToken(l, DocsServiceBase.DocumentKindTerm);
 			aclid = l.HY("aclid");
-			if(Util.fY(aclid))
+			if(ErrorContext.fY(aclid))
 				throw ApiErrorFactory.Create("DocsACLDeleteException", "The ACL Id must be specified.");
 				
 			// The title is the text after the last slash of the aclid, used only for the status
 			// message.
-			titleValue = Util.fi(StringHelper.SubstringFrom(aclid, aclid.LastIndexOf("/") + 1));
+			titleValue = ErrorContext.fi(StringHelper.SubstringFrom(aclid, aclid.LastIndexOf("/") + 1));
 			
 			// there should be no need to urlencode the aclid
 			uri = aclid;
@@ -46,7 +46,7 @@ namespace GoogleSheets
 			}
 			catch (ApiException ex)
 			{
-				if(!Util.fY(acl))
+				if(!ErrorContext.fY(acl))
 				{
 					throw new ParameterMissingException(acl);
 				}

@@ -22,15 +22,15 @@ namespace GoogleSheets
 			string nodePath;
 			int length;
 			int i;
-			if(Util.s())
+			if(ErrorContext.s())
 			{
-				Util.OU(l, null);
+				ErrorContext.OU(l, null);
 			}
 			agt = l;
 			s = GetAuthToken(l, DocsServiceBase.DocumentKindTerm);
 			uri = DocsServiceBase.DefaultFeedUrl;
 			id = l.HY("id");
-			if(Util.fY(id))
+			if(ErrorContext.fY(id))
 				throw ApiErrorFactory.Create("DocsACLListException", "The Id must be specified.");
 			
 			// we need just the resource id for the feed
@@ -45,7 +45,7 @@ namespace GoogleSheets
 			}
 			catch (ApiException ex)
 			{
-				if(!Util.fY(acl))
+				if(!ErrorContext.fY(acl))
 				{
 					throw new ParameterMissingException(acl);
 				}

@@ -27,14 +27,14 @@ namespace GoogleSheets
 			int length;
 			string nodePath;
 			int i;
-			if(Util.s())
+			if(ErrorContext.s())
 			{
-				Util.OU(l, null);
+				ErrorContext.OU(l, null);
 			}
 			agt = l;
 			s = GetAuthToken(l, DocsServiceBase.DocumentKindTerm);
 			aclid = l.HY("aclid");
-			if(Util.fY(aclid))
+			if(ErrorContext.fY(aclid))
 				throw ApiErrorFactory.Create("DocsACLUpdateException", "The ACL Id must be specified.");
 				
 			// Dropping the last path segment of the edit link leaves the ACL feed URL; for example
@@ -50,7 +50,7 @@ namespace GoogleSheets
 			}
 			catch (ApiException ex)
 			{
-				if(!Util.fY(acl))
+				if(!ErrorContext.fY(acl))
 				{
 					throw new ParameterMissingException(acl);
 				}
@@ -82,12 +82,12 @@ namespace GoogleSheets
 			
 			// An empty type means no entry matched, since every matched entry carries a scope
 			// type.
-			if(Util.fY(type))
+			if(ErrorContext.fY(type))
 				throw ApiErrorFactory.Create("DocsACLUpdateException", "The specified Id of the ACL entry cannot be found.");
 			
 			// Without a role input the existing role is kept, so the PUT rewrites the entry with
 			// the same role.
-			if(!Util.fY(l.HY("role")))
+			if(!ErrorContext.fY(l.HY("role")))
 				role = l.HY("role");
 				
 			scopeType = BuildAclEntryXml(role.ToLower(), scope, type.ToLower());	
@@ -101,7 +101,7 @@ namespace GoogleSheets
 			}
 			catch (ApiException ex)
 			{
-				if(!Util.fY(acl))
+				if(!ErrorContext.fY(acl))
 				{
 					throw new ParameterMissingException(acl);
 				}

@@ -11,8 +11,8 @@ namespace GoogleSheets
 	{
         public void Execute(IRequestContext k)
         {
-            if (Util.IsTraceEnabled())
-                Util.TraceInputs(k, null);
+            if (ErrorContext.IsTraceEnabled())
+                ErrorContext.TraceInputs(k, null);
 
             // Config is assigned before BaseUrl and SendRequest are used, so anything they read
             // from the request context sees this call's inputs.
@@ -21,11 +21,11 @@ namespace GoogleSheets
             // The id is required, and an empty string counts as missing the same as null, so no
             // request is sent without it.
             String o = k.GetInput("id");
-            if (Util.IsNullOrEmpty(o))
+            if (ErrorContext.IsNullOrEmpty(o))
                 throw ApiErrorFactory.Create("PlusActivityGetException", "The Id must be specified.", new object[0]);
             // The id is URL-encoded because it becomes a path segment; a raw slash or question
             // mark would change the resource the request addresses.
-            l += Util.UrlEncode(o);
+            l += ErrorContext.UrlEncode(o);
 
             // Get the current results
             String v = "";
@@ -40,7 +40,7 @@ namespace GoogleSheets
             {
                 // A non-empty reply at this point is raised as a ParameterMissingException
                 // carrying that text; otherwise the API error is passed to HandleError.
-                if (!Util.IsNullOrEmpty(v))
+                if (!ErrorContext.IsNullOrEmpty(v))
                     throw new ParameterMissingException(v);
                 else
                     HandleError(eq);

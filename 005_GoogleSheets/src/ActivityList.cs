@@ -11,38 +11,38 @@ namespace GoogleSheets
 	{
         public void Execute(IRequestContext k)
         {
-            if (Util.IsTraceEnabled())
-                Util.TraceInputs(k, null);
+            if (ErrorContext.IsTraceEnabled())
+                ErrorContext.TraceInputs(k, null);
 
             // Config is set before the URL and request are built, so BaseUrl and SendRequest see
             // this call's inputs.
             Config = k;
             String l = BaseUrl + "people/";
             String o = k.GetInput("userid");
-            if (Util.IsNullOrEmpty(o))
+            if (ErrorContext.IsNullOrEmpty(o))
                 throw ApiErrorFactory.Create("PlusActivityListException", "The UserId parameter must be specified.", new object[0]);
             // The user id is URL-encoded inside the path. The query starts with "alt=json", so
             // every optional parameter after it is appended with "&".
-            l = l + Util.UrlEncode(o) + "/activities/public?alt=json";
+            l = l + ErrorContext.UrlEncode(o) + "/activities/public?alt=json";
 
             // The auth token is read here both for the "me" check and to be passed to SendRequest.
             String v = k.GetInput("authtoken");
             // "me" means the authenticated user, so it cannot be resolved without a token. The
             // input is rejected before any request is sent.
-            if (o.Equals("me") && Util.IsNullOrEmpty(v))
+            if (o.Equals("me") && ErrorContext.IsNullOrEmpty(v))
                 throw ApiErrorFactory.Create("PlusActivityListException", "The OAuth authtoken must be specified if the user Id is 'me'.", new object[0]);
 
             // maxresults and pagetoken are appended only when non-empty; when left out, the query
             // carries no value for them.
             String z = k.GetInput("maxresults");
-            if (!Util.IsNullOrEmpty(z))
-                l = l + "&maxResults=" + Util.UrlEncode(z);
+            if (!ErrorContext.IsNullOrEmpty(z))
+                l = l + "&maxResults=" + ErrorContext.UrlEncode(z);
 
             String aa = k.GetInput("pagetoken");
             // The page token is URL-encoded because it can contain characters that are reserved in
             // a query string.
-            if (!Util.IsNullOrEmpty(aa))
-                l = l + "&pageToken=" + Util.UrlEncode(aa);
+            if (!ErrorContext.IsNullOrEmpty(aa))
+                l = l + "&pageToken=" + ErrorContext.UrlEncode(aa);
 
             // Get the current results
             String ab = "";
@@ -54,7 +54,7 @@ namespace GoogleSheets
             }
             catch (ApiException eq)
             {
-                if (!Util.IsNullOrEmpty(ab))
+                if (!ErrorContext.IsNullOrEmpty(ab))
                     throw new ParameterMissingException(ab);
                 else
                     HandleError(eq);

@@ -4,7 +4,7 @@ namespace GoogleSheets{
 internal class AddRow: GoogleSheetsBase, IApiMethod{
 public void Execute(IRequestContext context){
 	
-if(Util.s()) Util.OU( context, null);
+if(ErrorContext.s()) ErrorContext.OU( context, null);
 	
 Config =context;
 string authToken = base.GetAuthToken(context, ServiceName);
@@ -17,16 +17,16 @@ string feedLink = context.HY("feedlink");
 	
 // Target precedence: an explicit listfeed first, then a worksheet id, then a lookup by name or
 // feedlink together with sheetname.
-if(!Util.fY(listFeed)) feedUrl = listFeed;
-else if(! Util.fY(id)) feedUrl = id.Replace("/worksheets/", "/list/") + "/private/full";
+if(!ErrorContext.fY(listFeed)) feedUrl = listFeed;
+else if(! ErrorContext.fY(id)) feedUrl = id.Replace("/worksheets/", "/list/") + "/private/full";
 else {
 // A sheet name is always required for the lookup, together with either the spreadsheet name or a
 // feedlink.
-if(Util.fY(sheetName) || (Util.fY(name) && Util.fY(feedLink)))
+if(ErrorContext.fY(sheetName) || (ErrorContext.fY(name) && ErrorContext.fY(feedLink)))
 throw ApiErrorFactory.Create("AddRowException", "You must specify (a) listfeed, (b) row Id, (c) Id, (d) both the name and sheetname, or (e) sheetname and feedlink.", new object[] {});
 
 feedUrl = GetAuthToken(context, authToken); 
-if (Util.fY(feedUrl)) 
+if (ErrorContext.fY(feedUrl)) 
 throw ApiErrorFactory.Create("AddRowException", "The specified spreadsheet or worksheet cannot be found.", new object[] {});
 }
 
@@ -43,7 +43,7 @@ for(int index = 0;index<mapNames.Length;index++) {
 	// Dropping the "map:" prefix (four characters) gives the name of the input that holds the
 	// value for that column.
 	string value = context.HY(mapNames[index].Substring(4));
-	if ( ! Util.fY(value)) allEmpty = false;	
+	if ( ! ErrorContext.fY(value)) allEmpty = false;	
 values.p(column, value);
 }
 

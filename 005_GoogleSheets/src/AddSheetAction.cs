@@ -21,51 +21,51 @@ namespace GoogleSheets {
          OlEobj_caller = olEContext;
 		 Item ojDcxt = olEContext.lo();
 
-         Util.az(olEContext.lG(), ojDcxt, false);
+         ErrorContext.az(olEContext.lG(), ojDcxt, false);
 
          string sTitle = olEContext.HY("title");
          // The three flags always end up as "true" or "false", so these pairs are always emitted,
          // while the optional numeric ones are left out when blank.
-         string sHideGridlines = Util.Ys(olEContext.HY("hideGridlines"), false) ? "true" : "false";
-         string sRDirection = Util.Ys(olEContext.HY("rightToLeft"), false) ? "true" : "false";
-         string sHidden = Util.Ys(olEContext.HY("hidden"), false) ? "true" : "false";
+         string sHideGridlines = ErrorContext.Ys(olEContext.HY("hideGridlines"), false) ? "true" : "false";
+         string sRDirection = ErrorContext.Ys(olEContext.HY("rightToLeft"), false) ? "true" : "false";
+         string sHidden = ErrorContext.Ys(olEContext.HY("hidden"), false) ? "true" : "false";
 
          string sSpreadsheetId = olEContext.HY("spreadsheetid"); 
          // SpreadsheetId is the only required input here; every other property is optional and is
          // simply omitted from the body when empty.
-         if (Util.fY(sSpreadsheetId)) {
+         if (ErrorContext.fY(sSpreadsheetId)) {
             throw new ApiException("500", "[{0}] parameter is required to perform this operation.", "SpreadsheetId");
          }
          string sSheetId = olEContext.HY("Sheetid");
          // A value that does not parse becomes -1, so non-numeric text fails the same check as
          // zero or a negative number.
-         if (!Util.fY(sSheetId) && Util.YD(sSheetId, -1) <= 0) {
+         if (!ErrorContext.fY(sSheetId) && ErrorContext.YD(sSheetId, -1) <= 0) {
             throw new ApiException("500", "[{0}] parameter must be an integer greater than 0", "SheetId");
          }
          string sIndex = olEContext.HY("index");
-         if (!Util.fY(sIndex) && Util.YD(sIndex, -1) < 0) {
+         if (!ErrorContext.fY(sIndex) && ErrorContext.YD(sIndex, -1) < 0) {
             throw new ApiException("500", "[{0}] parameter must be an integer greater than or equal to 0", "Index");
          }
          string sRowCount = olEContext.HY("rowCount");
-         if (!Util.fY(sRowCount) && Util.YD(sRowCount, -1) <= 0) {
+         if (!ErrorContext.fY(sRowCount) && ErrorContext.YD(sRowCount, -1) <= 0) {
             throw new ApiException("500", "[{0}] parameter must be an integer greater than 0", "RowCount");
          }
          string sColumnCount = olEContext.HY("columnCount");
-         if (!Util.fY(sColumnCount) && Util.YD(sColumnCount, -1) <= 0) {
+         if (!ErrorContext.fY(sColumnCount) && ErrorContext.YD(sColumnCount, -1) <= 0) {
             throw new ApiException("500", "[{0}] parameter must be an integer greater than 0", "ColumnCount");
          }
          string sFrozenRowCount = olEContext.HY("frozenRowCount");
-         if (!Util.fY(sFrozenRowCount) && Util.YD(sFrozenRowCount, -1) <= 0) {
+         if (!ErrorContext.fY(sFrozenRowCount) && ErrorContext.YD(sFrozenRowCount, -1) <= 0) {
             throw new ApiException("500", "[{0}] parameter must be an integer greater than 0", "FrozenRowCount");
          }
          string sFrozenColumnCount = olEContext.HY("frozenColumnCount");
-         if (!Util.fY(sFrozenColumnCount) && Util.YD(sFrozenColumnCount, -1) <= 0) {
+         if (!ErrorContext.fY(sFrozenColumnCount) && ErrorContext.YD(sFrozenColumnCount, -1) <= 0) {
             throw new ApiException("500", "[{0}] parameter must be an integer greater than 0", "FrozenColumnCount");
          }
          string sSheetType = olEContext.HY("sheetType");
          // Matching is done by StringHelper.EqualsIgnoreCase and the matched value is then written out as GRID or
          // OBJECT; any other text is rejected.
-         if (!Util.fY(sSheetType)) {
+         if (!ErrorContext.fY(sSheetType)) {
             if (StringHelper.EqualsIgnoreCase(sSheetType, "GRID")) {
                sSheetType = "GRID";
             } else if (StringHelper.EqualsIgnoreCase(sSheetType, "OBJECT")) {
@@ -100,7 +100,7 @@ namespace GoogleSheets {
          // object.
          sb.bH("}}}]}");
 
-         string sEndpoint = Util.KM("https://sheets.googleapis.com/v4/spreadsheets/{0}:batchUpdate", sSpreadsheetId);
+         string sEndpoint = ErrorContext.KM("https://sheets.googleapis.com/v4/spreadsheets/{0}:batchUpdate", sSpreadsheetId);
          ojDcxt.YT("url", sEndpoint);
          ojDcxt.YT("requesttype", "POST");
          ojDcxt.YT("postdata", sb.ToString());

@@ -24,7 +24,7 @@ return  manifest;
 
 public void Execute(IRequestContext context){
 
-if(Util.s()) Util.OU( context , null);
+if(ErrorContext.s()) ErrorContext.OU( context , null);
 
 Config = context;
 string authToken = base.GetAuthToken(context, ServiceName);
@@ -33,11 +33,11 @@ string feedLink = context.HY("feedlink");
 string id = context.HY("id");
 string name = context.HY("name");
 
-if( !Util.fY(feedLink) ) feedUrl = feedLink;
-else if(!Util.fY(id)) feedUrl = GoogleSheetsBase.FeedsBaseUrl + "worksheets/" + StringHelper.SubstringFrom(id, id.LastIndexOf("/") + 1) + "/private/full";
-else if( !Util.fY(name)){
+if( !ErrorContext.fY(feedLink) ) feedUrl = feedLink;
+else if(!ErrorContext.fY(id)) feedUrl = GoogleSheetsBase.FeedsBaseUrl + "worksheets/" + StringHelper.SubstringFrom(id, id.LastIndexOf("/") + 1) + "/private/full";
+else if( !ErrorContext.fY(name)){
 	feedUrl = FindContentSource(context, authToken);
-	if (Util.fY(feedUrl)) 
+	if (ErrorContext.fY(feedUrl)) 
 		throw ApiErrorFactory.Create("AddWorksheetException", "The specified spreadsheet or worksheet cannot be found.", new object[] {});
 }
 else throw ApiErrorFactory.Create("AddWorksheetException", "The feed link, Id, or name must be specified.", new object[] {});

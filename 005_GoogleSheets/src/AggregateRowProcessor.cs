@@ -21,11 +21,11 @@ namespace GoogleSheets
 			for (int nIndex = 0; nIndex < oInfos.Length; nIndex++)
 			{
 				c = oInfos[nIndex];
-				if (!Util.fY(c.GetExtraInfo("other:isInsideAggregate")))
+				if (!ErrorContext.fY(c.GetExtraInfo("other:isInsideAggregate")))
 				{
 					// Only the first two parts are used, so the metadata needs at least one "_" or
 					// indexing fails.
-					expr = Util.KY(c.GetExtraInfo("other:isInsideAggregate"), "_");
+					expr = ErrorContext.KY(c.GetExtraInfo("other:isInsideAggregate"), "_");
 					str = expr[0];
 					objType = expr[1];
 					aggregateColumns.Add(new string[] { c.GetColumnName(), str, objType });
@@ -38,7 +38,7 @@ namespace GoogleSheets
 			for (int nIndex = 0; nIndex < aggregateColumns.m(); nIndex++)
 			{
 				string[] parent = aggregateColumns.K(nIndex);
-				if (!Util.fY(a.Hr(parent[1])))
+				if (!ErrorContext.fY(a.Hr(parent[1])))
 				{
 					// Each value is parsed on its own and the first parsed item supplies the
 					// field.

@@ -37,7 +37,7 @@ namespace GoogleSheets
 				}
 				if (this.mode == BatchRowWriter.ModeQuoted)
 				{
-					this.currentRow.Add(Util.al(Util.KY(value, this.separator)));
+					this.currentRow.Add(ErrorContext.al(ErrorContext.KY(value, this.separator)));
 					return;
 				}
 				if (this.mode == BatchRowWriter.ModeReplaced)
@@ -85,7 +85,7 @@ namespace GoogleSheets
 				{
 					// A failure is stored rather than thrown, and the current row is then
 					// replaced.
-					this.error = new ApiException("CSVHandler", Util.ar(ex));
+					this.error = new ApiException("CSVHandler", ErrorContext.ar(ex));
 					this.currentRow = new GrowableList<object>();
 				}
 			}

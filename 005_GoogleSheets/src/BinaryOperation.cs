@@ -64,8 +64,8 @@ namespace GoogleSheets {
       }
 
       return EvaluateText(
-        ExpressionNode.t(rightValue) ? Util.fa(ExpressionNode.K(rightValue)) : rightValue.ToString(),
-        ExpressionNode.t(leftValue) ? Util.fa(ExpressionNode.K(leftValue)) : leftValue.ToString());
+        ExpressionNode.t(rightValue) ? ErrorContext.fa(ExpressionNode.K(rightValue)) : rightValue.ToString(),
+        ExpressionNode.t(leftValue) ? ErrorContext.fa(ExpressionNode.K(leftValue)) : leftValue.ToString());
     }
 
     private object EvaluateText(string rightText, string leftText) {
@@ -95,15 +95,15 @@ namespace GoogleSheets {
           try {
             // Each side is read as a boolean through Ys. If that throws, a side counts as false
             // when fY says it is empty.
-            return (!Util.Ys(leftText, false) || !Util.Ys(rightText, false)) ? 0 : 1;
+            return (!ErrorContext.Ys(leftText, false) || !ErrorContext.Ys(rightText, false)) ? 0 : 1;
           } catch (Exception) {
-            return (Util.fY(leftText) || Util.fY(rightText)) ? 0 : 1;
+            return (ErrorContext.fY(leftText) || ErrorContext.fY(rightText)) ? 0 : 1;
           }
         case OpOr:
           try {
-            return (!Util.Ys(leftText, false) && !Util.Ys(rightText, false)) ? 0 : 1;
+            return (!ErrorContext.Ys(leftText, false) && !ErrorContext.Ys(rightText, false)) ? 0 : 1;
           } catch (Exception) {
-            return (Util.fY(leftText) && Util.fY(rightText)) ? 0 : 1;
+            return (ErrorContext.fY(leftText) && ErrorContext.fY(rightText)) ? 0 : 1;
           }
         default:
           return "#Error!";

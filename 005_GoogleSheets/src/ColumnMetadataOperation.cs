@@ -24,7 +24,7 @@ namespace GoogleSheets {
 		public virtual void Configure4(IRequestContext context) {
 			Configure(context);
 			// Custom fields are fetched unless IncludeCustomFields is explicitly false.
-			includeCustomFields=Util.Ys(((OperationContext)this).u.GetConnectionProperty("IncludeCustomFields"),true);
+			includeCustomFields=ErrorContext.Ys(((OperationContext)this).u.GetConnectionProperty("IncludeCustomFields"),true);
 			J="get";
 			N="/";
 		}
@@ -44,7 +44,7 @@ namespace GoogleSheets {
 		public virtual void GetColumnCount() {
 			ObjectMap schemaFiles=GetSpreadsheetId();
 			string schemaFile=(string)schemaFiles.O(((OperationContext)this).M.ToLower());
-			if(!Util.fY(schemaFile)) {
+			if(!ErrorContext.fY(schemaFile)) {
 				try {
 					MetadataReader reader=new MetadataReader(((OperationContext)this).u,null);
 					System.Collections.Generic.IList<Item> rows=reader.R(reader.A(schemaFile));
@@ -74,19 +74,19 @@ namespace GoogleSheets {
 		/// these pairings in line with WriteColumnAttributes.
 		/// </summary>
 		public virtual ColumnDescriptor ReadColumnInfo(Item row,ColumnDescriptor column) {
-			column.IsKey=Util.Ys(row.Hr("info:iskey"),false);
-			column.DataType=Util.YI(row.Hr("info:datatype"),"string");
-			column.Format=Util.YI(row.Hr("info:description"),"");
-			column.IsHidden=Util.Ys(row.Hr("info:filterable"),false);
-			column.Label=Util.YI(row.Hr("other:internalname"),"");
-			column.DefaultValue=Util.YI(row.Hr("other:filtername"),"");
-			column.Description=Util.YI(row.Hr("other:aggregate"),"");
-			column.Ordinal=Util.YD(row.Hr("info:columnsize"),-1);
-			column.IsReadOnly=Util.Ys(row.Hr("info:isreadonly"),false);
-			column.IsSearchable=Util.Ys(row.Hr("info:required"),false);
-			column.Value=Util.YI(row.Hr("info:references"),"");
-			column.Alias=Util.YI(row.Hr("info:values"),"");
-			column.IsRequired=Util.YP(row.Hr("info:type"),"input");
+			column.IsKey=ErrorContext.Ys(row.Hr("info:iskey"),false);
+			column.DataType=ErrorContext.YI(row.Hr("info:datatype"),"string");
+			column.Format=ErrorContext.YI(row.Hr("info:description"),"");
+			column.IsHidden=ErrorContext.Ys(row.Hr("info:filterable"),false);
+			column.Label=ErrorContext.YI(row.Hr("other:internalname"),"");
+			column.DefaultValue=ErrorContext.YI(row.Hr("other:filtername"),"");
+			column.Description=ErrorContext.YI(row.Hr("other:aggregate"),"");
+			column.Ordinal=ErrorContext.YD(row.Hr("info:columnsize"),-1);
+			column.IsReadOnly=ErrorContext.Ys(row.Hr("info:isreadonly"),false);
+			column.IsSearchable=ErrorContext.Ys(row.Hr("info:required"),false);
+			column.Value=ErrorContext.YI(row.Hr("info:references"),"");
+			column.Alias=ErrorContext.YI(row.Hr("info:values"),"");
+			column.IsRequired=ErrorContext.YP(row.Hr("info:type"),"input");
 			string[] extraKeys=row.HM("other:*");
 			for(int index=0;index<extraKeys.Length;index+=1) {
 				string key=extraKeys[index];

@@ -18,7 +18,7 @@ namespace GoogleSheets
                 {
                     // Names are stored lowercased, using the output name when one is set, so
                     // lookups use that form.
-                    this.dateColumns.Add((Util.fY(columnInfo.GetExtraInfo("other:OutputName")) ? columnName : columnInfo.GetExtraInfo("other:OutputName")).ToLower());
+                    this.dateColumns.Add((ErrorContext.fY(columnInfo.GetExtraInfo("other:OutputName")) ? columnName : columnInfo.GetExtraInfo("other:OutputName")).ToLower());
                 }
             }
         }
@@ -28,7 +28,7 @@ namespace GoogleSheets
             foreach (string text in this.dateColumns)
             {
                 string value = a.Hr(text);
-                bool flag = !Util.fY(value);
+                bool flag = !ErrorContext.fY(value);
                 if (flag)
                 {
                     // Throws on any non-numeric, non-empty date value.

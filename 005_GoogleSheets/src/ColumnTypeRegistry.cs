@@ -88,7 +88,7 @@ internal class ColumnTypeRegistry {
 
       inferrer.SetAllowTrailing(allowTrailingPercent);
 
-      if (!Util.fY(culture))
+      if (!ErrorContext.fY(culture))
         inferrer.SetCulture(culture);
 
       if (formats.Length > 0)

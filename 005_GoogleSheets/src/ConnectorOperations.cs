@@ -5,33 +5,33 @@ namespace GoogleSheets {
 		protected internal override void PrepareRequest(Item request) {
 			// Option values such as AuthMode, ApprovalPrompt, ResponseType and AccessType are
 			// upper-cased before they are copied into the lower-case request keys.
-			bool missing = Util.fY(request.Hr("AuthMode"));
+			bool missing = ErrorContext.fY(request.Hr("AuthMode"));
 			if (!missing) {
 				request.YT("authmode", request.Hr("AuthMode").ToUpper());
 			}
-			missing = Util.fY(request.Hr("Scope"));
+			missing = ErrorContext.fY(request.Hr("Scope"));
 			if (!missing) {
 				request.YT("scope", request.Hr("Scope"));
 			}
-			missing = Util.fY(request.Hr("CallbackURL"));
+			missing = ErrorContext.fY(request.Hr("CallbackURL"));
 			if (!missing) {
 				request.YT("redirect_uri", request.Hr("CallbackURL"));
 			}
-			missing = Util.fY(request.Hr("ApprovalPrompt"));
+			missing = ErrorContext.fY(request.Hr("ApprovalPrompt"));
 			if (!missing) {
 				request.YT("approval_prompt", request.Hr("ApprovalPrompt").ToUpper());
 			}
-			missing = Util.fY(request.Hr("ResponseType"));
+			missing = ErrorContext.fY(request.Hr("ResponseType"));
 			if (!missing) {
 				request.YT("response_type", request.Hr("ResponseType").ToUpper());
 			}
-			missing = Util.fY(request.Hr("AccessType"));
+			missing = ErrorContext.fY(request.Hr("AccessType"));
 			if (!missing) {
 				request.YT("access_type", request.Hr("AccessType").ToUpper());
 			}
 			// APP mode always forces OFFLINE access, overriding any AccessType set above, so the
 			// request asks for a refresh token.
-			missing = Util.fY(request.Hr("authmode"));
+			missing = ErrorContext.fY(request.Hr("authmode"));
 			if (!missing) {
 				string authMode = request.Hr("authmode");
 				missing = !StringHelper.EqualsIgnoreCase(authMode, "APP");
@@ -39,11 +39,11 @@ namespace GoogleSheets {
 					request.YT("access_type", "OFFLINE");
 				}
 			}
-			missing = Util.fY(request.Hr("OAuthRefreshToken"));
+			missing = ErrorContext.fY(request.Hr("OAuthRefreshToken"));
 			if (!missing) {
 				request.YT("refreshToken", request.Hr("OAuthRefreshToken"));
 			}
-			missing = Util.fY(request.Hr("Verifier"));
+			missing = ErrorContext.fY(request.Hr("Verifier"));
 			if (!missing) {
 				request.YT("code", request.Hr("Verifier"));
 			}
@@ -54,22 +54,22 @@ namespace GoogleSheets {
 		/// copies are removed.
 		/// </summary>
 		protected internal override void PrepareRecord(Item record) {
-			bool missing = Util.fY(record.Hr("authtoken"));
+			bool missing = ErrorContext.fY(record.Hr("authtoken"));
 			if (!missing) {
 				record.YT("OAuthAccessToken", record.Hr("authtoken"));
 				record.HJ("ggl:authtoken");
 			}
-			missing = Util.fY(record.Hr("refresh_token"));
+			missing = ErrorContext.fY(record.Hr("refresh_token"));
 			if (!missing) {
 				record.YT("OAuthRefreshToken", record.Hr("refresh_token"));
 				record.HJ("ggl:refresh_token");
 			}
-			missing = Util.fY(record.Hr("expires_in"));
+			missing = ErrorContext.fY(record.Hr("expires_in"));
 			if (!missing) {
 				record.YT("ExpiresIn", record.Hr("expires_in"));
 				record.HJ("ggl:expires_in");
 			}
-			missing = Util.fY(record.Hr("url"));
+			missing = ErrorContext.fY(record.Hr("url"));
 			if (!missing) {
 				record.YT("URL", record.Hr("url"));
 				record.HJ("ggl:url");
@@ -97,7 +97,7 @@ namespace GoogleSheets {
         {
             EvdeFen.Sql.SQLQuery[] slices = null;
             EvdeFen.Sql.SqlParser parser = query.GetQuery();
-            if (parser.GetStatementType() == EvdeFen.Sql.StatementType.SELECT && Util.YP(query.GetQuery().GetStatement().GetTableName(), "Sheets"))
+            if (parser.GetStatementType() == EvdeFen.Sql.StatementType.SELECT && ErrorContext.YP(query.GetQuery().GetStatement().GetTableName(), "Sheets"))
             {
                 EvdeFen.Sql.SqlQueryStatement select = query.GetQuery().GetSelect();
                 if (select.GetCriteria() != null)
@@ -141,10 +141,10 @@ namespace GoogleSheets {
 	    	    this.N = "/json/sheets/data/rowData";
             }
             string queryString = SheetsConnection.BuildReadQueryString(this.dbf);
-            string fields = Util.fV("sheets(data.rowData.values(formattedValue,effectiveFormat.backgroundColor))");
+            string fields = ErrorContext.fV("sheets(data.rowData.values(formattedValue,effectiveFormat.backgroundColor))");
             // The sheet name is single-quoted before the A1 range, giving for example 'My
             // Sheet'!A1:C10.
-            this.dbh += "'" + Util.fV(this.GetSheetName()) + "'" + "!" + this.Range.ToA1Notation() + (this.colorColumns.B() > 0 ? "&prettyPrint=false&fields=" + fields : "?" + queryString);
+            this.dbh += "'" + ErrorContext.fV(this.GetSheetName()) + "'" + "!" + this.Range.ToA1Notation() + (this.colorColumns.B() > 0 ? "&prettyPrint=false&fields=" + fields : "?" + queryString);
             dbf.YT("range", Range.ToA1Notation());
         }
 
@@ -160,7 +160,7 @@ namespace GoogleSheets {
 					if (column is EvdeFen.Sql.SqlFormulaColumn)
 					{
 						EvdeFen.Sql.SqlFormulaColumn formula = (EvdeFen.Sql.SqlFormulaColumn)column;
-						if (Util.YP(column.GetColumnName(), "EffectiveFormatBackgroundColor"))
+						if (ErrorContext.YP(column.GetColumnName(), "EffectiveFormatBackgroundColor"))
 						{
 							EvdeFen.Sql.SqlCollectionEnum<EvdeFen.Sql.SqlExpression> parameterEnumerator = formula.GetParameters().GetEnumerator();
 							try
@@ -203,9 +203,9 @@ namespace GoogleSheets {
 		public override void Send() {
             // An empty APIKey goes through this branch: with a spreadsheet or folder set, the
             // listing itself is the test; otherwise one spreadsheet file is listed through Drive.
-            if (Util.fY(dbf.Hr("APIKey")))
+            if (ErrorContext.fY(dbf.Hr("APIKey")))
             {
-                if (!Util.fY(dbf.Hr("spreadsheet")) || !Util.fY(u.GetConnectionProperty("folder")))
+                if (!ErrorContext.fY(dbf.Hr("spreadsheet")) || !ErrorContext.fY(u.GetConnectionProperty("folder")))
                 {
                     try
                     {
@@ -213,7 +213,7 @@ namespace GoogleSheets {
                     }
                     catch (Exception exception)
                     {
-                        throw new ApiException("500", "Test connection failed " + Util.ar(exception));
+                        throw new ApiException("500", "Test connection failed " + ErrorContext.ar(exception));
                     }
                 }
                 else
@@ -236,13 +236,13 @@ namespace GoogleSheets {
             {
                 // Only the first spreadsheet value is used; a missing value fails with the APIKey
                 // message.
-                spreadsheetId = Util.KY(dbf.Hr("spreadsheet"), ",")[0];
+                spreadsheetId = ErrorContext.KY(dbf.Hr("spreadsheet"), ",")[0];
             }
             catch (Exception)
             {
                 throw new ApiException("500", "You must specify at least one Spreadsheet Id while using the APIKey authentication.");
             }
-            dbh = Util.KM(dbh, spreadsheetId, dbf.Hr("APIKey"));
+            dbh = ErrorContext.KM(dbh, spreadsheetId, dbf.Hr("APIKey"));
         }
 	}
 	internal class UpdateOperation : PatchOperation, IApiMethod, IDescribed {
@@ -269,14 +269,14 @@ namespace GoogleSheets {
 				Item parameters = ApiRequestFactory.K();
 				ConnectionHelpers.CopyParameters(row, parameters);
 				SheetsConnection.RecordErrors(parameters, this.updateRows);
-				string[] columns = Util.aw(row.HP());
+				string[] columns = ErrorContext.aw(row.HP());
 				foreach (string column in columns) {
-					if (!Util.YP(column, "Id")) {
-						string cell = (Util.YP(orientation, "ROWS") ? (A1Range.ToColumnLetters(this.GetColumnOrdinal(column) - 1) + row.Hr("id")) :
-							(A1Range.ToColumnLetters(Util.YD(row.Hr("id"), 0) - 1) + this.GetColumnOrdinal(column)));
+					if (!ErrorContext.YP(column, "Id")) {
+						string cell = (ErrorContext.YP(orientation, "ROWS") ? (A1Range.ToColumnLetters(this.GetColumnOrdinal(column) - 1) + row.Hr("id")) :
+							(A1Range.ToColumnLetters(ErrorContext.YD(row.Hr("id"), 0) - 1) + this.GetColumnOrdinal(column)));
 						string reference = "'" + this.GetSheetName() + "'!" + cell;
-						if (Util.YP(dbf.Hr("orientation"), "COLUMNS")) {
-							reference = "'" + this.GetSheetName() + "'!" + A1Range.ToColumnLetters(Util.PM(row.Hr("id")) - 1) + this.GetColumnOrdinal(column);
+						if (ErrorContext.YP(dbf.Hr("orientation"), "COLUMNS")) {
+							reference = "'" + this.GetSheetName() + "'!" + A1Range.ToColumnLetters(ErrorContext.PM(row.Hr("id")) - 1) + this.GetColumnOrdinal(column);
 						}
 						this.ExpandRangeIfNeeded(row, column);
 						string value = row.Hr(column);

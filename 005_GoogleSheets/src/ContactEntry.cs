@@ -53,55 +53,55 @@ namespace GoogleSheets
 			bool flag = !(this.namePrefix.Equals("")) || !(this.givenName.Equals("")) || !(this.additionalName.Equals("")) || !(this.familyName.Equals("")) || !(this.nameSuffix.Equals(""));
 			if (!flag)
 			{
-				builder.Append("<gd:fullName>" + Util.EscapeXml(this.fullName) + "</gd:fullName>");
+				builder.Append("<gd:fullName>" + ErrorContext.EscapeXml(this.fullName) + "</gd:fullName>");
 			}
 			else
 			{
 				flag = !(this.namePrefix.Equals(""));
 				if (flag)
 				{
-					builder.Append("<gd:namePrefix>" + Util.EscapeXml(this.GetNamePrefix()) + "</gd:namePrefix>");
+					builder.Append("<gd:namePrefix>" + ErrorContext.EscapeXml(this.GetNamePrefix()) + "</gd:namePrefix>");
 				}
 				flag = !(this.givenName.Equals(""));
 				if (flag)
 				{
-					builder.Append("<gd:givenName>" + Util.EscapeXml(this.GetGivenName()) + "</gd:givenName>");
+					builder.Append("<gd:givenName>" + ErrorContext.EscapeXml(this.GetGivenName()) + "</gd:givenName>");
 				}
 				flag = !(this.additionalName.Equals(""));
 				if (flag)
 				{
-					builder.Append("<gd:additionalName>" + Util.EscapeXml(this.GetAdditionalName()) + "</gd:additionalName>");
+					builder.Append("<gd:additionalName>" + ErrorContext.EscapeXml(this.GetAdditionalName()) + "</gd:additionalName>");
 				}
 				flag = !(this.familyName.Equals(""));
 				if (flag)
 				{
-					builder.Append("<gd:familyName>" + Util.EscapeXml(this.GetFamilyName()) + "</gd:familyName>");
+					builder.Append("<gd:familyName>" + ErrorContext.EscapeXml(this.GetFamilyName()) + "</gd:familyName>");
 				}
 				flag = !(this.nameSuffix.Equals(""));
 				if (flag)
 				{
-					builder.Append("<gd:nameSuffix>" + Util.EscapeXml(this.GetNameSuffix()) + "</gd:nameSuffix>");
+					builder.Append("<gd:nameSuffix>" + ErrorContext.EscapeXml(this.GetNameSuffix()) + "</gd:nameSuffix>");
 				}
 			}
 			builder.Append("</gd:name>");
 			// From here on, optional fields use IsNullOrEmpty, so both null and "" drop the
 			// element.
-			flag = Util.IsNullOrEmpty(this.nickname);
+			flag = ErrorContext.IsNullOrEmpty(this.nickname);
 			if (!flag)
 			{
-				builder.Append("<gContact:nickname>" + Util.EscapeXml(this.nickname) + "</gContact:nickname>");
+				builder.Append("<gContact:nickname>" + ErrorContext.EscapeXml(this.nickname) + "</gContact:nickname>");
 			}
-			flag = Util.IsNullOrEmpty(this.billingInfo);
+			flag = ErrorContext.IsNullOrEmpty(this.billingInfo);
 			if (!flag)
 			{
-				builder.Append("<gContact:billingInformation>" + Util.EscapeXml(this.billingInfo) + "</gContact:billingInformation>");
+				builder.Append("<gContact:billingInformation>" + ErrorContext.EscapeXml(this.billingInfo) + "</gContact:billingInformation>");
 			}
-			flag = Util.IsNullOrEmpty(this.birthday);
+			flag = ErrorContext.IsNullOrEmpty(this.birthday);
 			if (!flag)
 			{
 				builder.Append("<gContact:birthday when='" + System.Security.SecurityElement.Escape(this.birthday) + "'/>");
 			}
-			flag = Util.IsNullOrEmpty(this.gender);
+			flag = ErrorContext.IsNullOrEmpty(this.gender);
 			if (!flag)
 			{
 				// Gender is lower-cased before it is written, so "Male" is sent as value='male'.
@@ -109,27 +109,27 @@ namespace GoogleSheets
 			}
 			// The organization element is written if either the name or the title is present. Each
 			// child element is then added only when it has a value.
-			flag = Util.IsNullOrEmpty(this.orgName) && Util.IsNullOrEmpty(this.orgTitle);
+			flag = ErrorContext.IsNullOrEmpty(this.orgName) && ErrorContext.IsNullOrEmpty(this.orgTitle);
 			if (!flag)
 			{
 				builder.Append("<gd:organization rel='http://schemas.google.com/g/2005#work'>");
-				flag = Util.IsNullOrEmpty(this.orgName);
+				flag = ErrorContext.IsNullOrEmpty(this.orgName);
 				if (!flag)
 				{
-					builder.Append("<gd:orgName>" + Util.EscapeXml(this.orgName) + "</gd:orgName>");
+					builder.Append("<gd:orgName>" + ErrorContext.EscapeXml(this.orgName) + "</gd:orgName>");
 				}
-				flag = Util.IsNullOrEmpty(this.orgTitle);
+				flag = ErrorContext.IsNullOrEmpty(this.orgTitle);
 				if (!flag)
 				{
-					builder.Append("<gd:orgTitle>" + Util.EscapeXml(this.orgTitle) + "</gd:orgTitle>");
+					builder.Append("<gd:orgTitle>" + ErrorContext.EscapeXml(this.orgTitle) + "</gd:orgTitle>");
 				}
 				builder.Append("</gd:organization>");
 			}
-			flag = Util.IsNullOrEmpty(this.content);
+			flag = ErrorContext.IsNullOrEmpty(this.content);
 			if (!flag)
 			{
 				builder.Append("<atom:content type='text'>");
-				builder.Append(Util.EscapeXml(this.content));
+				builder.Append(ErrorContext.EscapeXml(this.content));
 				builder.Append("</atom:content>");
 			}
 			// Each list writes its items in insertion order. An item whose main value is empty
@@ -654,47 +654,47 @@ namespace GoogleSheets
 		{
 			context.AddValue("fullname", this.GetFullName());
 			int i;
-			bool flag = Util.IsNullOrEmpty(this.namePrefix);
+			bool flag = ErrorContext.IsNullOrEmpty(this.namePrefix);
 			if (!flag)
 			{
 				context.AddValue("namePrefix", this.GetNamePrefix());
 			}
-			flag = Util.IsNullOrEmpty(this.givenName);
+			flag = ErrorContext.IsNullOrEmpty(this.givenName);
 			if (!flag)
 			{
 				context.AddValue("givenName", this.GetGivenName());
 			}
-			flag = Util.IsNullOrEmpty(this.additionalName);
+			flag = ErrorContext.IsNullOrEmpty(this.additionalName);
 			if (!flag)
 			{
 				context.AddValue("additionalName", this.GetAdditionalName());
 			}
-			flag = Util.IsNullOrEmpty(this.familyName);
+			flag = ErrorContext.IsNullOrEmpty(this.familyName);
 			if (!flag)
 			{
 				context.AddValue("familyName", this.GetFamilyName());
 			}
-			flag = Util.IsNullOrEmpty(this.nameSuffix);
+			flag = ErrorContext.IsNullOrEmpty(this.nameSuffix);
 			if (!flag)
 			{
 				context.AddValue("nameSuffix", this.GetNameSuffix());
 			}
-			flag = Util.IsNullOrEmpty(this.GetNickname());
+			flag = ErrorContext.IsNullOrEmpty(this.GetNickname());
 			if (!flag)
 			{
 				context.AddValue("nickname", this.GetNickname());
 			}
-			flag = Util.IsNullOrEmpty(this.GetBillingInfo());
+			flag = ErrorContext.IsNullOrEmpty(this.GetBillingInfo());
 			if (!flag)
 			{
 				context.AddValue("billinginfo", this.GetBillingInfo());
 			}
-			flag = Util.IsNullOrEmpty(this.GetBirthday());
+			flag = ErrorContext.IsNullOrEmpty(this.GetBirthday());
 			if (!flag)
 			{
 				context.AddValue("birthday", this.GetBirthday());
 			}
-			flag = Util.IsNullOrEmpty(this.GetGender());
+			flag = ErrorContext.IsNullOrEmpty(this.GetGender());
 			if (!flag)
 			{
 				context.AddValue("gender", this.GetGender());

@@ -20,7 +20,7 @@ namespace GoogleSheets {
             string xml;
             // An event with an empty start time produces no XML at all, so it is left out of the
             // entry.
-            if (!Util.fY(startTime)) {
+            if (!ErrorContext.fY(startTime)) {
                 // A custom type is sent as a free-text label. A built-in type is sent as rel using
                 // GetLabel.
                 if (eventType.IsCustom()) { xml = "<gContact:event label='" + SecurityElement.Escape(eventType.GetValue()) + "'><gd:when startTime='" + SecurityElement.Escape(startTime) + "' /></gContact:event>"; }
@@ -50,7 +50,7 @@ namespace GoogleSheets {
         /// Both key and value must be non-empty, otherwise no element is emitted. Both are
         /// XML-escaped for the single-quoted attributes.
         /// </summary>
-        public string ToXml() { string xml; if (!Util.fY(key) && !Util.fY(value)) { xml = "<gContact:userDefinedField key='" + SecurityElement.Escape(key) + "' value='" + SecurityElement.Escape(value) + "'/>"; } else { xml = ""; } return xml; }
+        public string ToXml() { string xml; if (!ErrorContext.fY(key) && !ErrorContext.fY(value)) { xml = "<gContact:userDefinedField key='" + SecurityElement.Escape(key) + "' value='" + SecurityElement.Escape(value) + "'/>"; } else { xml = ""; } return xml; }
 
         public string GetKey() { string result = key; return result; }
 
@@ -71,7 +71,7 @@ namespace GoogleSheets {
         /// A KeyValuePair property is written as an escaped value attribute. Any other type places
         /// the value inside the element as child content, so it is inserted without escaping.
         /// </summary>
-        public string ToXml() { string xml; if (!Util.fY(name) && !Util.fY(value)) { xml = "<gd:extendedProperty name='" + SecurityElement.Escape(name) + "' " + ((type == ExtendedPropertyType.KeyValuePair) ? ("value='" + SecurityElement.Escape(value) + "'/>") : (">" + value + "</gd:extendedProperty>")); } else { xml = ""; } return xml; }
+        public string ToXml() { string xml; if (!ErrorContext.fY(name) && !ErrorContext.fY(value)) { xml = "<gd:extendedProperty name='" + SecurityElement.Escape(name) + "' " + ((type == ExtendedPropertyType.KeyValuePair) ? ("value='" + SecurityElement.Escape(value) + "'/>") : (">" + value + "</gd:extendedProperty>")); } else { xml = ""; } return xml; }
     }
     internal sealed class EmailAddressType {
         /// <summary>
@@ -300,7 +300,7 @@ namespace GoogleSheets {
     }
     internal class CreateContactOperation : ContactsFeedClient, IApiMethod {
         public void Execute(IRequestContext context) {
-            if (Util.s()) { Util.OU(context, null); }
+            if (ErrorContext.s()) { ErrorContext.OU(context, null); }
             ContactEntry entry = new ContactEntry();
             agt = context;
             string fullName = context.HY("fullname");
@@ -433,7 +433,7 @@ namespace GoogleSheets {
             // An empty "domain" input sends the entry to the default contacts feed. Otherwise the
             // feed URL is built from the domain. Both branches send the same XML with protocol
             // version "3.0".
-            if (Util.fY(context.HY("domain"))) { response = this.SendRequestWithVersion(GoogleServiceBase.InsertAction, entry.ToXml(), authToken, ContactsFeedClient.DefaultContactsFeedUrl, "3.0"); }
+            if (ErrorContext.fY(context.HY("domain"))) { response = this.SendRequestWithVersion(GoogleServiceBase.InsertAction, entry.ToXml(), authToken, ContactsFeedClient.DefaultContactsFeedUrl, "3.0"); }
             else { response = this.SendRequestWithVersion(GoogleServiceBase.InsertAction, entry.ToXml(), authToken, ContactsFeedClient.GetContactsFeedUrl(context.HY("domain")), "3.0"); }
             Reader = new FeedCacheSettings();
             Reader.oc(true);
@@ -503,7 +503,7 @@ namespace GoogleSheets {
         /// <summary>
         /// This delete path hands the whole context to UpdateContact.
         /// </summary>
-        public void Execute(IRequestContext context) { if (Util.s()) { Util.OU(context, null); } UpdateContact(context); }
+        public void Execute(IRequestContext context) { if (ErrorContext.s()) { ErrorContext.OU(context, null); } UpdateContact(context); }
 
         public string GetDescription() {
             TextBuilder k = new TextBuilder();
@@ -525,10 +525,10 @@ namespace GoogleSheets {
         private string authToken = ""; private string response = "";
 
         public void Execute(IRequestContext context) {
-            string selfLink; if (Util.s()) { Util.OU(context, null); } agt = context; this.authToken = GetAuthToken(context, ContactsFeedClient.ContactsProjection); selfLink = context.HY("selflink");
+            string selfLink; if (ErrorContext.s()) { ErrorContext.OU(context, null); } agt = context; this.authToken = GetAuthToken(context, ContactsFeedClient.ContactsProjection); selfLink = context.HY("selflink");
             // An empty response is treated as no result and throws before any parsing. A non-empty
             // response is loaded into a new cache reader and parsed as a contact entry.
-            this.response = SendRequestWithVersion(GoogleServiceBase.GetAction, null, authToken, selfLink, "3.0"); if (Util.fY(response)) { throw ApiErrorFactory.Create("ContactGetException", "No results were returned."); }
+            this.response = SendRequestWithVersion(GoogleServiceBase.GetAction, null, authToken, selfLink, "3.0"); if (ErrorContext.fY(response)) { throw ApiErrorFactory.Create("ContactGetException", "No results were returned."); }
             Reader = new FeedCacheSettings(); Reader.oc(true); Reader.ow("CacheContent=true"); Reader.oT(this.response); ParseFeed(context, ContactsFeedClient.KindContact, false);
         }
 

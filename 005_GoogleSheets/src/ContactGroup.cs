@@ -57,7 +57,7 @@ namespace GoogleSheets
 			TextBuilder builder = new TextBuilder();
 			builder.Append("<atom:entry xmlns:atom='http://www.w3.org/2005/Atom' xmlns:gd='http://schemas.google.com/g/2005'>");
 			builder.Append("<atom:category scheme='http://schemas.google.com/g/2005#kind' term='http://schemas.google.com/contact/2008#group'/>");
-			builder.Append("<atom:title type='text'>" + Util.EscapeXml(this.title) + "</atom:title>");
+			builder.Append("<atom:title type='text'>" + ErrorContext.EscapeXml(this.title) + "</atom:title>");
 			for (int num = 0; num < this.items.Size(); num++)
 			{
 				builder.Append(((ExtendedProperty)this.items.Get(num)).ToXml());

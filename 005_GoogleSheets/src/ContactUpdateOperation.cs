@@ -10,9 +10,9 @@ namespace GoogleSheets
 	{
 		public void Execute(IRequestContext context)
 		{
-			if (Util.s())
+			if (ErrorContext.s())
 			{
-				Util.OU(context, null);
+				ErrorContext.OU(context, null);
 			}
 			this.agt = context;
 
@@ -23,7 +23,7 @@ namespace GoogleSheets
 			// The existing entry is read first so that fields the caller leaves out keep their
 			// current values in the document sent back.
 			string response = this.SendRequestWithVersion(GoogleServiceBase.GetAction, null, authToken, editLink, "3.0");
-			if (Util.fY(response))
+			if (ErrorContext.fY(response))
 			{
 				throw ApiErrorFactory.Create("ContactUpdateException", "The contact specified cannot be found.");
 			}
@@ -38,7 +38,7 @@ namespace GoogleSheets
 			ObjectMap headers = new ObjectMap();
 			// With no etag the header is "*", which matches any version and overwrites changes
 			// made by others. A real etag makes the server reject a stale update.
-			if (!Util.fY(etag))
+			if (!ErrorContext.fY(etag))
 			{
 				headers.p("If-Match", etag);
 			}
@@ -75,7 +75,7 @@ namespace GoogleSheets
 				// Giving any name part but leaving every one of them null or empty counts as
 				// clearing the name, and is refused. Parts that aren't supplied keep their stored
 				// values.
-				if (Util.fY(namePrefix) && Util.fY(givenName) && Util.fY(additionalName) && Util.fY(familyName) && Util.fY(nameSuffix))
+				if (ErrorContext.fY(namePrefix) && ErrorContext.fY(givenName) && ErrorContext.fY(additionalName) && ErrorContext.fY(familyName) && ErrorContext.fY(nameSuffix))
 				{
 					throw ApiErrorFactory.Create("ContactUpdateException", "The name of the contact must be specified.");
 				}
@@ -172,7 +172,7 @@ namespace GoogleSheets
 					contact.RemoveCustomFieldsOfType(eventType);
 					seenKeys.Add(eventType);
 				}
-				if (!Util.fY(eventValue))
+				if (!ErrorContext.fY(eventValue))
 				{
 					contact.AddCustomField(eventValue, eventType);
 				}
@@ -366,7 +366,7 @@ namespace GoogleSheets
 			for (int i = 0; i < groupCount; i++)
 			{
 				string group = context.HY("group#" + (i + 1));
-				if (!Util.fY(group))
+				if (!ErrorContext.fY(group))
 				{
 					contact.AddGroupMembership(group);
 				}

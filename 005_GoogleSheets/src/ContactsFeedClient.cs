@@ -110,9 +110,9 @@ namespace GoogleSheets {
 			context.SetOutput("totalresults", totalResults);
 			context.SetOutput("startindex", startIndex);
 			context.SetOutput("itemsperpage", itemsPerPage);
-			int total = Util.ToInt(totalResults, 0);
-			int start = Util.ToInt(startIndex, 0);
-			int perPage = Util.ToInt(itemsPerPage, 0);
+			int total = ErrorContext.ToInt(totalResults, 0);
+			int start = ErrorContext.ToInt(startIndex, 0);
+			int perPage = ErrorContext.ToInt(itemsPerPage, 0);
 			// The next index is written only while another page remains. For example, start 1, 25
 			// per page and 60 in total gives a next index of 26. Start 51 gives 76, which is above
 			// 60, so no next index is written. Missing or non-numeric values count as 0.
@@ -133,7 +133,7 @@ namespace GoogleSheets {
 					String value = (String)parameters.Get(key);
 					// Since "?" was just added, only the first pair skips the separator.
 					if (!url.EndsWith("?")) url += "&";
-					url = url + key + "=" + Util.UrlEncode(value);
+					url = url + key + "=" + ErrorContext.UrlEncode(value);
 				}
 			}
 			return url;
@@ -152,10 +152,10 @@ namespace GoogleSheets {
 			String rel = Reader.GetAttribute("rel");
 			// The label attribute is used when rel is missing, and the type is parsed from
 			// whichever one is present. With neither, the type stays at home.
-			if (Util.IsEmpty(rel)) rel = Reader.GetAttribute("label");
-			if (!Util.IsEmpty(rel)) type = EmailAddressType.Parse(rel);
+			if (ErrorContext.IsEmpty(rel)) rel = Reader.GetAttribute("label");
+			if (!ErrorContext.IsEmpty(rel)) type = EmailAddressType.Parse(rel);
 			// A missing or unreadable primary attribute counts as false.
-			bool primary = Util.ToBool(Reader.GetAttribute("primary"), false);
+			bool primary = ErrorContext.ToBool(Reader.GetAttribute("primary"), false);
 			contact.AddEmail(address, type, primary);
 			// Step back to the entry so that the caller's child loop still indexes the entry's
 			// children.
@@ -172,9 +172,9 @@ namespace GoogleSheets {
 			String number = Reader.GetText();
 			PhoneNumberType type = PhoneNumberType.Home;
 			String rel = Reader.GetAttribute("rel");
-			if (Util.IsEmpty(rel)) rel = Reader.GetAttribute("label");
-			if (!Util.IsEmpty(rel)) type = PhoneNumberType.Parse(rel);
-			bool primary = Util.ToBool(Reader.GetAttribute("primary"), false);
+			if (ErrorContext.IsEmpty(rel)) rel = Reader.GetAttribute("label");
+			if (!ErrorContext.IsEmpty(rel)) type = PhoneNumberType.Parse(rel);
+			bool primary = ErrorContext.ToBool(Reader.GetAttribute("primary"), false);
 			contact.AddPhone(number, type, primary);
 			Reader.Select("..");
 		}
@@ -187,9 +187,9 @@ namespace GoogleSheets {
 			Reader.Select("./gd:structuredPostalAddress[" + (index + 1) + "]");
 			EmailAddressType type = EmailAddressType.Home;
 			String rel = Reader.GetAttribute("rel");
-			if (Util.IsEmpty(rel)) rel = Reader.GetAttribute("label");
-			if (!Util.IsEmpty(rel)) type = EmailAddressType.Parse(rel);
-			bool primary = Util.ToBool(Reader.GetAttribute("primary"), false);
+			if (ErrorContext.IsEmpty(rel)) rel = Reader.GetAttribute("label");
+			if (!ErrorContext.IsEmpty(rel)) type = EmailAddressType.Parse(rel);
+			bool primary = ErrorContext.ToBool(Reader.GetAttribute("primary"), false);
 			String formatted = "";
 			String street = "";
 			String postcode = "";
@@ -219,8 +219,8 @@ namespace GoogleSheets {
 			String value = Reader.GetText();
 			RelationType type = RelationType.Spouse;
 			String rel = Reader.GetAttribute("rel");
-			if (Util.IsEmpty(rel)) rel = Reader.GetAttribute("label");
-			if (!Util.IsEmpty(rel)) type = RelationType.Parse(rel);
+			if (ErrorContext.IsEmpty(rel)) rel = Reader.GetAttribute("label");
+			if (!ErrorContext.IsEmpty(rel)) type = RelationType.Parse(rel);
 			contact.AddRelation(value, type);
 			Reader.Select("..");
 		}
@@ -229,11 +229,11 @@ namespace GoogleSheets {
 			int index = contact.WebsiteCount();
 			Reader.Select("./gContact:website[" + (index + 1) + "]");
 			String href = Reader.GetAttribute("href");
-			bool primary = Util.ToBool(Reader.GetAttribute("primary"), false);
+			bool primary = ErrorContext.ToBool(Reader.GetAttribute("primary"), false);
 			WebsiteType type = WebsiteType.Home;
 			String rel = Reader.GetAttribute("rel");
-			if (Util.IsEmpty(rel)) rel = Reader.GetAttribute("label");
-			if (!Util.IsEmpty(rel)) type = WebsiteType.Parse(rel);
+			if (ErrorContext.IsEmpty(rel)) rel = Reader.GetAttribute("label");
+			if (!ErrorContext.IsEmpty(rel)) type = WebsiteType.Parse(rel);
 			contact.AddWebsite(href, type, primary);
 			Reader.Select("..");
 		}
@@ -252,8 +252,8 @@ namespace GoogleSheets {
 			// With no protocol attribute the protocol defaults to Google Talk.
 			ImProtocol protocol = ImProtocol.GoogleTalk;
 			String protocolName = Reader.GetAttribute("protocol");
-			if (!Util.IsEmpty(protocolName)) protocol = ImProtocol.Parse(protocolName);
-			bool primary = Util.ToBool(Reader.GetAttribute("primary"), false);
+			if (!ErrorContext.IsEmpty(protocolName)) protocol = ImProtocol.Parse(protocolName);
+			bool primary = ErrorContext.ToBool(Reader.GetAttribute("primary"), false);
 			String address = Reader.GetAttribute("address");
 			contact.AddInstantMessage(address, protocol, primary);
 			Reader.Select("..");
@@ -278,8 +278,8 @@ namespace GoogleSheets {
 			}
 			EventType type = EventType.Anniversary;
 			String rel = Reader.GetAttribute("rel");
-			if (Util.IsEmpty(rel)) rel = Reader.GetAttribute("label");
-			if (!Util.IsEmpty(rel)) type = EventType.Parse(rel);
+			if (ErrorContext.IsEmpty(rel)) rel = Reader.GetAttribute("label");
+			if (!ErrorContext.IsEmpty(rel)) type = EventType.Parse(rel);
 			contact.AddCustomField(startTime, type);
 			Reader.Select("..");
 		}
@@ -300,7 +300,7 @@ namespace GoogleSheets {
 				// is paired with it. Both must stay inside this branch.
 				Reader.Select("./gContact:userDefinedField[" + (index + 1) + "]");
 				String key = Reader.GetAttribute("key");
-				if (!Util.IsEmpty(key)) {
+				if (!ErrorContext.IsEmpty(key)) {
 					bool found = false;
 					for (int i = 0; i < fields.GetCount(); i++) {
 						// Keys are matched case-insensitively.
@@ -329,7 +329,7 @@ namespace GoogleSheets {
 				bool includeAll = (properties.GetCount() == 1) && properties.GetItem(0).Equals("ALL");
 				Reader.Select("./gd:extendedProperty[" + (index + 1) + "]");
 				String name = Reader.GetAttribute("name");
-				if (!Util.IsEmpty(name)) {
+				if (!ErrorContext.IsEmpty(name)) {
 					bool found = false;
 					for (int i = 0; i < properties.GetCount(); i++) {
 						if (includeAll || properties.GetItem(i).ToString().ToLower().Equals(name.ToLower())) {
@@ -376,10 +376,10 @@ namespace GoogleSheets {
 		private ObjectList SplitList(String list) {
 			ObjectList items = new ObjectList();
 			if (list != null && !list.Equals("")) {
-				if (!Util.IsEmpty(list)) {
+				if (!ErrorContext.IsEmpty(list)) {
 					String[] parts = StringHelper.Substring(list, ",");
 					for (int i = 0; i < parts.Length; i++) {
-						if (!Util.IsEmpty(parts[i])) items.Add(parts[i].Trim());
+						if (!ErrorContext.IsEmpty(parts[i])) items.Add(parts[i].Trim());
 					}
 				}
 			}
@@ -468,7 +468,7 @@ namespace GoogleSheets {
 				else if (name.Equals("link")) {
 					Reader.Select("./link[" + linkIndex + "]");
 					String rel = Reader.GetAttribute("rel");
-					if (!Util.IsEmpty(rel)) {
+					if (!ErrorContext.IsEmpty(rel)) {
 						if (rel.Equals("self")) contact.SetSelfLink(Reader.GetAttribute("href"));
 						else if (rel.Equals("edit")) contact.SetEditLink(Reader.GetAttribute("href"));
 						else if (rel.Equals("http://schemas.google.com/contacts/2008/rel#photo")) {
@@ -520,7 +520,7 @@ namespace GoogleSheets {
 				else if (name.Equals("link")) {
 					Reader.Select("./link[" + linkIndex + "]");
 					String rel = Reader.GetAttribute("rel");
-					if (!Util.IsEmpty(rel)) {
+					if (!ErrorContext.IsEmpty(rel)) {
 						if (rel.Equals("self")) group.SetSelfLink(Reader.GetAttribute("href"));
 						else if (rel.Equals("edit")) group.SetEditLink(Reader.GetAttribute("href"));
 					}
@@ -547,7 +547,7 @@ namespace GoogleSheets {
 			String editLink = context.GetInput("editlink");
 			String etag = context.GetInput("etag");
 			ObjectMap headers = new ObjectMap();
-			if (!Util.IsEmpty(etag)) headers.Put("If-Match", etag);
+			if (!ErrorContext.IsEmpty(etag)) headers.Put("If-Match", etag);
 			else headers.Put("If-Match", "*");
 			SendRequestWithHeadersVersion(GoogleServiceBase.DeleteAction, null, authToken, editLink, headers, "3.0");
 			context.SetOutput("editlink", editLink);

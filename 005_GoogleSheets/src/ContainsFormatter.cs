@@ -8,7 +8,7 @@ namespace GoogleSheets {
     public string GetHelp(){
       string s = "";
       s +=
-        "<mirorel:info title='[rss:attr | " + Util.GetFunctionName(this) + 
+        "<mirorel:info title='[rss:attr | " + ErrorContext.GetFunctionName(this) + 
            "(value[, ifcontains][, ifnotcontains])]'" +
             " desc='Returns true (or ifcontains) if the attribute value " +
             "contains the parameter value, false (or ifnotcontains) otherwise.'"+ ">"+
@@ -34,7 +34,7 @@ namespace GoogleSheets {
       // The search string is required; a call with no tokens fails before the attribute value is
       // read.
       if(toks.Length < 1){
-        throw new ApiException(Util.GetFunctionName(this), "You must set at least one parameter.");
+        throw new ApiException(ErrorContext.GetFunctionName(this), "You must set at least one parameter.");
       }else{
         if(toks.Length > 1){ istrue = toks[1]; }
         if(toks.Length > 2){ isfalse = toks[2]; }

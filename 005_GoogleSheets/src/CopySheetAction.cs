@@ -19,22 +19,22 @@ namespace GoogleSheets {
             OlEobj_caller = olEContext;
 			Item ojDcxt = olEContext.lo();
 
-			Util.az(olEContext.lG(), ojDcxt, false);
+			ErrorContext.az(olEContext.lG(), ojDcxt, false);
 
             string sSpreadSheetId = olEContext.HY("SpreadsheetId");
             string sSheetId = olEContext.HY("SheetId");
             string destSpreadsheetId = olEContext.HY("DestinationSpreadsheetId");
 
-            Util.OV(sSpreadSheetId, Util.Kw("[{0}] parameter is required to perform this operation.", "SpreadSheetId"));
-            Util.OV(sSheetId, Util.Kw("[{0}] parameter is required to perform this operation.", "SheetId"));
-            Util.OV(destSpreadsheetId, Util.Kw("[{0}] parameter is required to perform this operation.", "DestinationSpreadsheetId"));
+            ErrorContext.OV(sSpreadSheetId, ErrorContext.Kw("[{0}] parameter is required to perform this operation.", "SpreadSheetId"));
+            ErrorContext.OV(sSheetId, ErrorContext.Kw("[{0}] parameter is required to perform this operation.", "SheetId"));
+            ErrorContext.OV(destSpreadsheetId, ErrorContext.Kw("[{0}] parameter is required to perform this operation.", "DestinationSpreadsheetId"));
 
             TextBuilder sb = new TextBuilder();
             // The destination id is concatenated into the body as it stands, with no escaping.
             sb.bH("{\r\n\"destinationSpreadsheetId\": \"" + destSpreadsheetId + "\"\r\n}");
 
 
-            string sEndpoint = Util.KM("https://sheets.googleapis.com/v4/spreadsheets/{0}/sheets/{1}:copyTo", sSpreadSheetId, sSheetId);
+            string sEndpoint = ErrorContext.KM("https://sheets.googleapis.com/v4/spreadsheets/{0}/sheets/{1}:copyTo", sSpreadSheetId, sSheetId);
             ojDcxt.YT("url", sEndpoint);
             ojDcxt.YT("requesttype", "post");
             ojDcxt.YT("postdata", sb.ToString());
@@ -51,11 +51,11 @@ namespace GoogleSheets {
             tempXojC.He(true);
             string newSheetId = nodes[0].Hr("sheetid");
             // An empty new id is reported as Success=false rather than raised as an error.
-            if (!Util.fY(newSheetId)) {
+            if (!ErrorContext.fY(newSheetId)) {
                 tempXojC.YT("SheetId", newSheetId);
 
                 // Check if a title was specified
-                if (!Util.fY(olEContext.HY("sheetname"))) {
+                if (!ErrorContext.fY(olEContext.HY("sheetname"))) {
                     // RenameSheetAction reads DestinationSpreadsheetId and sheetid from this same
                     // context, so the rename targets the copy in the destination spreadsheet.
                     ojDcxt.YT("SheetId", newSheetId);

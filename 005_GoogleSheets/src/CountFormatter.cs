@@ -23,19 +23,19 @@ namespace GoogleSheets {
     /// </summary>
     public override string Evaluate(string av, string[] toks){
       if(toks.Length < 1){
-        throw new ApiException(Util.GetFunctionName(this), "You must set at least one parameter.");
+        throw new ApiException(ErrorContext.GetFunctionName(this), "You must set at least one parameter.");
       }
       string myN = toks[0];
       int count = 0;
       int ind = 0;
       // An empty search string ends the loop at once, so the count is 0 instead of looping
       // forever.
-      while(!Util.fY(myN) && ((ind = av.IndexOf(myN, ind)) != -1)){
+      while(!ErrorContext.fY(myN) && ((ind = av.IndexOf(myN, ind)) != -1)){
         // Skipping past the whole match keeps the occurrences from overlapping.
         ind += myN.Length;
         count++;
       }
-      return Util.fP(count);
+      return ErrorContext.fP(count);
     }
   }
 }

@@ -16,8 +16,8 @@ namespace GoogleSheets
       ExtendedPropertyType propertyType;
       string authToken,response,selfLinkPath,editLinkPath;
       string[] linkValue;
-      if(Util.s())
-         Util.OU(context,null);
+      if(ErrorContext.s())
+         ErrorContext.OU(context,null);
 
       // parse input
       agt=context;

@@ -3,7 +3,7 @@ namespace GoogleSheets {
     public string GetHelp(){
       string s = "";
       s +=
-        "<mirorel:info title='[rss:attr | " + Util.GetFunctionName(this) + "()]'" +
+        "<mirorel:info title='[rss:attr | " + ErrorContext.GetFunctionName(this) + "()]'" +
             " desc='Returns the creation time of the file represented by the " +
             "attribute value.'"+ ">"+
           "<ns prefix='Path'" +
@@ -17,7 +17,7 @@ namespace GoogleSheets {
     /// Creation time of the file in the "s" sortable pattern; an empty path gives the empty string.
     /// </summary>
     public override string Evaluate(string av, string[] toks){
-      if(Util.fY(av)){ return ""; }
+      if(ErrorContext.fY(av)){ return ""; }
       // FileInfo does not need the file to exist, so a missing file gives a placeholder time, not
       // an error.
       System.IO.FileInfo fi = new System.IO.FileInfo(av);

@@ -2,7 +2,7 @@ using System;
 
 namespace GoogleSheets {
   /// <summary>
-  /// Returns the attribute value passed through Util.aZ; the parameters are ignored.
+  /// Returns the attribute value passed through ErrorContext.aZ; the parameters are ignored.
   /// </summary>
   class CsvEscapeFormatter : ArgumentFormatter, IFunction {
     public string GetHelp(){
@@ -19,7 +19,7 @@ namespace GoogleSheets {
     }
 
     public override string Evaluate(string av, string[] toks){
-      return(Util.aZ(av));
+      return(ErrorContext.aZ(av));
     }
   }
 }

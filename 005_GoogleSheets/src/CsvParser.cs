@@ -18,7 +18,7 @@ namespace GoogleSheets
 		/// </summary>
 		public CsvParser(ICsvSink sink, string delimiter, bool trimValues, char lineTerminator)
 		{
-			if (Util.fY(delimiter))
+			if (ErrorContext.fY(delimiter))
 			{
 				delimiter = ",";
 			}

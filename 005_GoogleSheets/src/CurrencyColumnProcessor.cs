@@ -17,7 +17,7 @@ namespace GoogleSheets
 			for (int nIndex = 0; nIndex < oInfos.Length; nIndex++)
 			{
 				EvdeFen.Sql.ColumnInfo z = oInfos[nIndex];
-				if (Util.Ys(z.GetExtraInfo("iscurrency"), false))
+				if (ErrorContext.Ys(z.GetExtraInfo("iscurrency"), false))
 				{
 					this.cols.Add(z.GetColumnName());
 				}
@@ -30,7 +30,7 @@ namespace GoogleSheets
 			{
 				string value = a.Hr(key);
 				// Empty or missing values are left as they are.
-				if (!Util.fY(value))
+				if (!ErrorContext.fY(value))
 				{
 					a.YT(key, ConnectionHelpers.StripCurrencySymbols(a.Hr(key)));
 				}

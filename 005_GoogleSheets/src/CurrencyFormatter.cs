@@ -25,10 +25,10 @@ namespace GoogleSheets {
     public override string Evaluate(string av, string[] toks){
       int precision = 2;
       if(toks != null && toks.Length > 0){
-        precision = Util.YD(toks[0], 2);
+        precision = ErrorContext.YD(toks[0], 2);
       }
       // A value that cannot be parsed as a number is formatted as 0.
-      double num = Util.YU(av, 0);
+      double num = ErrorContext.YU(av, 0);
 
       // A fresh en-US culture with user overrides off gives the same output whatever the machine's
       // locale.

@@ -10,7 +10,7 @@ namespace GoogleSheets {
     public string GetHelp(){
       string s = "";
       s +=
-        "<mirorel:info title='[rss:attr | " + Util.GetFunctionName(this).ToLower() +
+        "<mirorel:info title='[rss:attr | " + ErrorContext.GetFunctionName(this).ToLower() +
            "([outputformat])]'" +
             " desc='Returns the current system date and time in the format " +
             "specified by the parameter if one was provided.'"+ ">"+

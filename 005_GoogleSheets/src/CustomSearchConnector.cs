@@ -41,12 +41,12 @@ namespace GoogleSheets
 			Item row = context.lM();
 			// After an error page, a "message" field in the row is rethrown as a 500 with that
 			// message. Without a message, a generic 500 is thrown instead.
-			bool flag = !ClosedMetadataError || Util.fY(row.Yk("message", 0));
+			bool flag = !ClosedMetadataError || ErrorContext.fY(row.Yk("message", 0));
 			if (!flag)
 			{
 				throw new ApiException("500", context.lM().Yk("message", 0));
 			}
-			flag = !ClosedMetadataError || !Util.fY(row.Yk("message", 0));
+			flag = !ClosedMetadataError || !ErrorContext.fY(row.Yk("message", 0));
 			if (!flag)
 			{
 				throw new ApiException("500", "An Unspecified error has occured.");
@@ -64,12 +64,12 @@ namespace GoogleSheets
 					long start = (Int64.Parse(GetQueryParam(requestUrl, "start")));
 					// The new start is resultsSoFar plus pageCount. For example, resultsSoFar 10
 					// after the first page gives start=11.
-					requestUrl = Util.aS(requestUrl, "start=" + start, "start=" + (resultsSoFar + pageCount));
+					requestUrl = ErrorContext.aS(requestUrl, "start=" + start, "start=" + (resultsSoFar + pageCount));
 				}
 				requestUrl = SetQueryParam(requestUrl, "start", Convert.ToString(resultsSoFar + pageCount));
 				// No next link is offered when totalResults is missing, when every result has been
 				// reached, or when the next start would be 100 or more.
-				flag = Util.fY(context.lM().Yk("totalResults", 0)) || (pageCount + resultsSoFar) >= Int64.Parse(context.lM().Yk("totalResults", 0)) || !((pageCount + resultsSoFar) < 100);
+				flag = ErrorContext.fY(context.lM().Yk("totalResults", 0)) || (pageCount + resultsSoFar) >= Int64.Parse(context.lM().Yk("totalResults", 0)) || !((pageCount + resultsSoFar) < 100);
 				if (!flag)
 				{
 					// The next link carries the URL and the new offset joined by "|".
@@ -85,7 +85,7 @@ namespace GoogleSheets
 			requestUrl = context.HY("url");
 			// Both the search id and the API key must be present in the connection string before
 			// any request is sent.
-			bool flag = !Util.fY(context.lG().Hr("CustomSearchId")) && !Util.fY(context.lG().Hr("ApiKey"));
+			bool flag = !ErrorContext.fY(context.lG().Hr("CustomSearchId")) && !ErrorContext.fY(context.lG().Hr("ApiKey"));
 			if (!flag)
 			{
 				throw new ApiException("403", "You have not entered all the required fields in the connection string, please refer to documentation to see which fields are required.");
@@ -107,12 +107,12 @@ namespace GoogleSheets
 				flag = requestType.Equals("GET");
 				if (flag)
 				{
-					flag = Util.fY(context.HY("limit"));
+					flag = ErrorContext.fY(context.HY("limit"));
 					if (!flag)
 					{
 						limitVar = Int64.Parse(context.HY("limit"));
 					}
-					flag = Util.fY(context.HY("resultsSoFar"));
+					flag = ErrorContext.fY(context.HY("resultsSoFar"));
 					if (!flag)
 					{
 						resultsSoFar = Int64.Parse(context.HY("resultsSoFar"));
@@ -120,7 +120,7 @@ namespace GoogleSheets
 					response = Call();
 					// An empty body is left as is. A body whose first non-blank character is "{"
 					// is wrapped in an array so the writer always receives a JSON array.
-					flag = Util.fY(response) || !(response.Trim()[0] == '{');
+					flag = ErrorContext.fY(response) || !(response.Trim()[0] == '{');
 					if (!flag)
 					{
 						//Wrap a single object in an array.
@@ -155,7 +155,7 @@ namespace GoogleSheets
 					// When isbyid is "true", the single xpathbyid path is used. Otherwise
 					// every numbered XPaths input is written, starting at 1 and stopping at the
 					// first empty one.
-					flag = !Util.YP(context.HY("isbyid"), "true");
+					flag = !ErrorContext.YP(context.HY("isbyid"), "true");
 					if (!flag)
 					{
 						writer.u(response,
@@ -166,7 +166,7 @@ namespace GoogleSheets
 					else
 					{
 						for (int count = 1;
-							!Util.fY(context.HY("XPaths" + count));
+							!ErrorContext.fY(context.HY("XPaths" + count));
 							count++)
 						{
 							writer.u(response,
@@ -254,19 +254,19 @@ namespace GoogleSheets
 				// Don't need the final '&'.
 				string prevVal = StringHelper.Substring(url, intLocationOfStart, intLocationOfEnd);
 				// Replaces the first "name=old" text with the new encoded value.
-				url = Util.aS(url, name + "=" + prevVal,
-					name + "=" + Util.fV(value));
+				url = ErrorContext.aS(url, name + "=" + prevVal,
+					name + "=" + ErrorContext.fV(value));
 			}
 			else
 			{
 				if (url.Contains("?"))
 				{
-					url = url + "&" + name + "=" + Util.fV(value);
+					url = url + "&" + name + "=" + ErrorContext.fV(value);
 				}
 				else
 				{
 					//We want to make sure it begins with a "?" in the url.
-					url = url + "?" + name + "=" + Util.fV(value);
+					url = url + "?" + name + "=" + ErrorContext.fV(value);
 				}
 			}
 
@@ -286,15 +286,15 @@ namespace GoogleSheets
 			}
 
 			//Get the Query string and split it by variables.
-			string[] strVariable = Util.KY(Util.KY(url, "?")[1], "&");
+			string[] strVariable = ErrorContext.KY(ErrorContext.KY(url, "?")[1], "&");
 
 			//Look through the list of strVariable to find the one we are after.
 			foreach (string variable in strVariable)
 			{
-				string[] strValue = Util.KY(variable, "=");
+				string[] strValue = ErrorContext.KY(variable, "=");
 
 				//Check if this is the one we are after.
-				if (Util.YP(name, strValue[0]))
+				if (ErrorContext.YP(name, strValue[0]))
 				{
 					strRetval = strValue[1];
 					break;

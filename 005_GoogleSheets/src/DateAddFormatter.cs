@@ -8,7 +8,7 @@ namespace GoogleSheets {
     public string GetHelp(){
       string s = "";
       s +=
-        "<mirorel:info title='[rss:attr | " + Util.GetFunctionName(this) +
+        "<mirorel:info title='[rss:attr | " + ErrorContext.GetFunctionName(this) +
            "([interval][, integer_value][, outputformat]"+
               "[, inputformat])]'" +
             " desc='Returns a string value of the datetime that results from adding the " +
@@ -48,18 +48,18 @@ namespace GoogleSheets {
       if(toks != null){
         // Blank tokens fall back to the defaults through YI and YD, so an empty interval still
         // means Minute.
-        if(toks.Length > 0){ type = Util.YI(toks[0], "Minute"); }
-        if(toks.Length > 1){ interval = Util.YD(toks[1], 1); }
+        if(toks.Length > 0){ type = ErrorContext.YI(toks[0], "Minute"); }
+        if(toks.Length > 1){ interval = ErrorContext.YD(toks[1], 1); }
         if(toks.Length > 2){ ofmt = toks[2]; }
         if(toks.Length > 3){ ifmt = toks[3]; }
         // With no output format, the input format is used for output too, so the result keeps the
         // shape of the input.
-        if(Util.fY(ofmt)){
+        if(ErrorContext.fY(ofmt)){
           ofmt = ifmt;
         }
       }
       
-      NumberFormatter date = Util.an(av, NumberFormatter.R(), ifmt);
+      NumberFormatter date = ErrorContext.an(av, NumberFormatter.R(), ifmt);
       // The interval name is matched case-insensitively by lower-casing it here before the
       // comparisons.
       type = type.ToLower();
@@ -70,10 +70,10 @@ namespace GoogleSheets {
       else if(type.Equals("minute")   ) date.E(interval);
       else if(type.Equals("second")   ) date.Md(interval);
       else if(type.Equals("millisecond")) date.p(interval);
-      else throw new ApiException(Util.GetFunctionName(this), "Wrong interval specified.");
+      else throw new ApiException(ErrorContext.GetFunctionName(this), "Wrong interval specified.");
       return(date.Mv(ofmt));
       } catch(Exception e){
-        throw new ApiException(Util.GetFunctionName(this), Util.ar(e));
+        throw new ApiException(ErrorContext.GetFunctionName(this), ErrorContext.ar(e));
       }
     }
   }

@@ -9,7 +9,7 @@ namespace GoogleSheets {
     public string GetHelp(){
       string s = "";
       s +=
-        "<mirorel:info title='[rss:attr | " + Util.GetFunctionName(this) +
+        "<mirorel:info title='[rss:attr | " + ErrorContext.GetFunctionName(this) +
         "([value][, inputformat])]'"+
         " desc='Returns a signed number indicating the relative " +
         "values of dates represented by the attribute value and " +
@@ -42,16 +42,16 @@ namespace GoogleSheets {
             }
             // An empty first token keeps the parameter date at the current time, not a parse
             // failure.
-            if(toks.Length > 0 && !Util.fY(toks[0])){
+            if(toks.Length > 0 && !ErrorContext.fY(toks[0])){
                 d2 = NumberFormatter.K(toks[0], ifmt);
             }
         }
-        NumberFormatter d1 = Util.an(av, NumberFormatter.R(), ifmt);
+        NumberFormatter d1 = ErrorContext.an(av, NumberFormatter.R(), ifmt);
 
-        return Util.fP(d1.Mf(d2));
+        return ErrorContext.fP(d1.Mf(d2));
 
       } catch(Exception e){
-        throw new ApiException(Util.GetFunctionName(this), Util.ar(e));
+        throw new ApiException(ErrorContext.GetFunctionName(this), ErrorContext.ar(e));
       }
     }
   }

@@ -9,7 +9,7 @@ namespace GoogleSheets {
     public string GetHelp(){
       string s = "";
       s +=
-        "<mirorel:info title='[rss:attr | " + Util.GetFunctionName(this) +
+        "<mirorel:info title='[rss:attr | " + ErrorContext.GetFunctionName(this) +
          "([interval][, value][, inputformat])]'" +
             " desc='Returns the difference (in units specified by the first parameter) between" +
             " now and the date specified by the second parameter.'"+ ">"+
@@ -34,7 +34,7 @@ namespace GoogleSheets {
       string ifmt = null;
       NumberFormatter date2 = NumberFormatter.R(); // parameter date
       if(toks != null){
-        if(toks.Length > 0){ type = Util.YI(toks[0], "Minute"); }
+        if(toks.Length > 0){ type = ErrorContext.YI(toks[0], "Minute"); }
         // The input format is the third token but is read before the second, because parsing the
         // date needs it.
         if(toks.Length > 2){ ifmt = toks[2]; }
@@ -52,11 +52,11 @@ namespace GoogleSheets {
       else if(type.Equals("millisecond")) ts_type = 4;
 
       // The attribute date defaults to the current time when it is empty or cannot be read.
-      NumberFormatter date1 = Util.an(av, NumberFormatter.R(), ifmt); // attribute date
+      NumberFormatter date1 = ErrorContext.an(av, NumberFormatter.R(), ifmt); // attribute date
       // The order is date1 compared with date2, so swapping them changes the sign of the result.
-      return Util.ff(date1.p(date2, ts_type));
+      return ErrorContext.ff(date1.p(date2, ts_type));
       } catch(Exception e){
-        throw new ApiException(Util.GetFunctionName(this), Util.ar(e));
+        throw new ApiException(ErrorContext.GetFunctionName(this), ErrorContext.ar(e));
       }
     }
   }

@@ -8,7 +8,7 @@ namespace GoogleSheets {
     public string GetHelp(){
       string s = "";
       s +=
-        "<mirorel:info title='[rss:attr | " + Util.GetFunctionName(this) +
+        "<mirorel:info title='[rss:attr | " + ErrorContext.GetFunctionName(this) +
            "([inputformat])]'" +
             " desc='Returns the day component, expressed as a value between 1 and 31, " +
             "of the date represented by the attribute value.'"+ ">"+
@@ -27,12 +27,12 @@ namespace GoogleSheets {
         if(toks != null && toks.Length > 0){
           ifmt = toks[0];
         }
-        NumberFormatter date = Util.an(av, NumberFormatter.R(), ifmt);
+        NumberFormatter date = ErrorContext.an(av, NumberFormatter.R(), ifmt);
         // Any parse or formatting failure is wrapped in an ApiException carrying the function
         // name.
-        return Util.fP(date.p());
+        return ErrorContext.fP(date.p());
       } catch(Exception e){
-        throw new ApiException(Util.GetFunctionName(this), Util.ar(e));
+        throw new ApiException(ErrorContext.GetFunctionName(this), ErrorContext.ar(e));
       }
     }
   }

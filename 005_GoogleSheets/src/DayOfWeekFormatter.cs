@@ -8,7 +8,7 @@ namespace GoogleSheets {
     public string GetHelp(){
       string s = "";
       s +=
-        "<mirorel:info title='[rss:attr | " + Util.GetFunctionName(this) +
+        "<mirorel:info title='[rss:attr | " + ErrorContext.GetFunctionName(this) +
            "([inputformat])]'" +
             " desc='Returns the day of week for the date represented by the " +
             "attribute value.'"+ ">"+
@@ -27,7 +27,7 @@ namespace GoogleSheets {
         if(toks != null && toks.Length > 0){
           ifmt = toks[0];
         }
-        NumberFormatter date = Util.an(av, NumberFormatter.R(), ifmt);
+        NumberFormatter date = ErrorContext.an(av, NumberFormatter.R(), ifmt);
         // W() is shifted down by one; a result below 0 becomes Sunday (6), so Monday maps to 0.
         int dow = date.W() - 1;
         if(dow < 0){
@@ -43,10 +43,10 @@ namespace GoogleSheets {
           case 6: return "Sunday";
           // Reached only if W() returns a value above 7.
           default:
-            throw new ApiException(Util.GetFunctionName(this), "Unknown day of week.");
+            throw new ApiException(ErrorContext.GetFunctionName(this), "Unknown day of week.");
         }
       } catch(Exception e){
-        throw new ApiException(Util.GetFunctionName(this), Util.ar(e));
+        throw new ApiException(ErrorContext.GetFunctionName(this), ErrorContext.ar(e));
       }
     }
   }

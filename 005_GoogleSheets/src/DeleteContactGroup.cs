@@ -8,8 +8,8 @@ namespace GoogleSheets
   {
     public   void Execute(IRequestContext context)
     {
-      if(Util.s())
-        Util.OU(context,null);
+      if(ErrorContext.s())
+        ErrorContext.OU(context,null);
 
       UpdateContact(context);
     }

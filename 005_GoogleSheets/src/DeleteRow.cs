@@ -3,7 +3,7 @@ using System;
 namespace GoogleSheets {
 internal class DeleteRow : GoogleSheetsBase, IApiMethod{
 public void Execute(IRequestContext context) {
-		if(Util.s()) Util.OU(context, null);
+		if(ErrorContext.s()) ErrorContext.OU(context, null);
 		Config = context;
 String authToken = base.GetAuthToken(context, ServiceName);
 string rowLink = context.HY("rowlink");
@@ -14,11 +14,11 @@ string sheetName = context.HY("sheetname");
 string rowUrl = "";
 // A rowlink is used directly; otherwise the row number plus an id, or a name and sheetname, are
 // needed to look up the edit link.
-if( !Util.fY(rowLink) ) rowUrl = rowLink;
-else if( !Util.fY(row) && (!Util.fY(id) || ( !Util.fY(name) && !Util.fY(sheetName))) ) {
+if( !ErrorContext.fY(rowLink) ) rowUrl = rowLink;
+else if( !ErrorContext.fY(row) && (!ErrorContext.fY(id) || ( !ErrorContext.fY(name) && !ErrorContext.fY(sheetName))) ) {
 
 rowUrl = GetRowEditLink(context,authToken); 
-if (Util.fY(rowUrl)) 
+if (ErrorContext.fY(rowUrl)) 
 throw ApiErrorFactory.Create("DeleteRowException", "The specified spreadsheet or worksheet cannot be found.", new object[] {});
 }
 else throw ApiErrorFactory.Create("DeleteRowException", "You must specify (a) rowlink; (b) row and Id; or (c) row, name, and sheetname.", new object[] {});
@@ -26,7 +26,7 @@ else throw ApiErrorFactory.Create("DeleteRowException", "You must specify (a) ro
 ObjectMap headers = new ObjectMap();
 // With no etag, If-Match "*" deletes whatever version is current; when an etag is given, the
 // delete happens only if the row is unchanged.
-if(Util.fY(context.HY("etag")))
+if(ErrorContext.fY(context.HY("etag")))
 	headers.p("If-Match", "*");
 else
 	headers.p("If-Match", context.HY("etag"));
@@ -35,10 +35,10 @@ string response=null;
 
 try{
  response = SendRequestWithHeadersVersion(DeleteAction,null, authToken, rowUrl, headers, "3.0");}
-catch(ApiException error){ if(!Util.fY(response)) throw new ParameterMissingException(response); else throw new ParameterMissingException(error);}
+catch(ApiException error){ if(!ErrorContext.fY(response)) throw new ParameterMissingException(response); else throw new ParameterMissingException(error);}
 
 // A successful delete returns an empty body, so any text in the response is treated as an error.
-if(!Util.fY(response))
+if(!ErrorContext.fY(response))
 throw new ParameterMissingException(response);
 else{
 context.ar("success", "true");

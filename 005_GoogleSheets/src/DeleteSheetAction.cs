@@ -16,16 +16,16 @@ namespace GoogleSheets {
             OlE_caller = olEcontext;
 			Item ojDcxt = olEcontext.lo();
 
-			Util.az(olEcontext.lG(), ojDcxt, false);
+			ErrorContext.az(olEcontext.lG(), ojDcxt, false);
 
             string sSheetId = olEcontext.HY("Sheetid");
             // Both ids are required; the request cannot name a sheet without them.
-            if (Util.fY(sSheetId)) {
+            if (ErrorContext.fY(sSheetId)) {
                throw new ApiException("500", "[{0}] parameter is required to perform this operation.", "SheetId");
             }
 
             string sSpreadsheetid =  olEcontext.HY("spreadsheetid");       
-            if (Util.fY(sSpreadsheetid)) {
+            if (ErrorContext.fY(sSpreadsheetid)) {
                throw new ApiException("500", "[{0}] parameter is required to perform this operation.", "SpreadsheetId");
             }
 
@@ -39,7 +39,7 @@ namespace GoogleSheets {
             sb.bH("}}]}");
 
 
-            string sEndpoint = Util.KM("https://sheets.googleapis.com/v4/spreadsheets/{0}:batchUpdate", sSpreadsheetid);
+            string sEndpoint = ErrorContext.KM("https://sheets.googleapis.com/v4/spreadsheets/{0}:batchUpdate", sSpreadsheetid);
             ojDcxt.YT("url", sEndpoint);
             ojDcxt.YT("requesttype", "POST");
             ojDcxt.YT("postdata", sb.ToString());

@@ -20,9 +20,9 @@ namespace GoogleSheets
             
             bool flag;
 
-            flag = !Util.s();
+            flag = !ErrorContext.s();
             if (!flag) {
-              Util.OU(context, null);
+              ErrorContext.OU(context, null);
             }
 
             this.agt = context;
@@ -33,7 +33,7 @@ namespace GoogleSheets
             taskListId = context.HY("tasklistid");
             taskId = context.HY("taskid");
             // Both ids are required; neither is escaped before it is placed in the URL path.
-            flag = !Util.fY(taskListId) && !Util.fY(taskId);
+            flag = !ErrorContext.fY(taskListId) && !ErrorContext.fY(taskId);
             if (!flag)
             {
                 throw new ParameterMissingException("The 'tasklistid' and 'taskid' parameter must be specified.");
@@ -46,7 +46,7 @@ namespace GoogleSheets
             }
             catch (ApiException ex)
             {
-              flag = Util.fY(response);
+              flag = ErrorContext.fY(response);
               if (!flag)
               {
                 throw new ParameterMissingException(response);
@@ -60,7 +60,7 @@ namespace GoogleSheets
             }
             
             // Set the output parameters on the table.
-            context.ar("success", Util.fx(this.ResponseText.Equals("HTTP/1.1 204 No Content")));
+            context.ar("success", ErrorContext.fx(this.ResponseText.Equals("HTTP/1.1 204 No Content")));
             
             context.aG("Delete Task " + taskId, (Hashtable) null);
         }

@@ -25,7 +25,7 @@ return  manifest;
 
 public void Execute(IRequestContext context){
 
-if(Util.s()) Util.OU( context , null);
+if(ErrorContext.s()) ErrorContext.OU( context , null);
 
 Config = context;
 string authToken = base.GetAuthToken(context,ServiceName);
@@ -36,10 +36,10 @@ string name = context.HY("name");
 
 // Any of name, feedlink or id may decide the path; FindWorksheetEntry prefers a feedlink, then
 // the id, then the name.
-if( !Util.fY(name) || !Util.fY(feedLink) || !Util.fY(id) ){
+if( !ErrorContext.fY(name) || !ErrorContext.fY(feedLink) || !ErrorContext.fY(id) ){
 	// The lookup uses the sheetname input, not the worksheet input listed in the manifest.
 	worksheetUrl = FindWorksheetEntry(context,authToken,true);
-	if (Util.fY(worksheetUrl)) 
+	if (ErrorContext.fY(worksheetUrl)) 
 		throw ApiErrorFactory.Create("AddWorksheetException", "The specified spreadsheet or worksheet cannot be found.", new object[] {});
 	}
 else throw ApiErrorFactory.Create("AddWorksheetException", "The feed link, Id, or name must be specified.", new object[] {});
@@ -52,7 +52,7 @@ int lastSlash = worksheetUrl.LastIndexOf('/');
 worksheetUrl = StringHelper.Substring(worksheetUrl,0,lastSlash) + "/private/full" + StringHelper.Substring(worksheetUrl,lastSlash,worksheetUrl.Length);
 
 ObjectMap headers = new ObjectMap();
-if(Util.fY(context.HY("etag")))
+if(ErrorContext.fY(context.HY("etag")))
 	headers.p("If-Match", "*");
 else
 	headers.p("If-Match", context.HY("etag"));
@@ -60,7 +60,7 @@ else
 string response =  SendRequestWithHeadersVersion(DeleteAction,null, authToken,worksheetUrl, headers, "3.0");
 
 // As with row deletion, an empty response means success.
-if(!Util.fY(response))
+if(!ErrorContext.fY(response))
 throw new ParameterMissingException(response);
 else{
 context.ar("success", "true");

@@ -26,7 +26,7 @@ namespace GoogleSheets {
       string isfalse = (toks != null && toks.Length > 1 ) ? toks[1] : "false";
       // All three checks must pass, and the first one keeps an empty path from reaching the
       // filesystem calls.
-      return (!Util.fY(av) && Util.Pb(av) && Util.PV(av)) 
+      return (!ErrorContext.fY(av) && ErrorContext.Pb(av) && ErrorContext.PV(av)) 
           ? istrue
           : isfalse;
     }

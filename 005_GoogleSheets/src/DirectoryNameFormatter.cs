@@ -5,7 +5,7 @@ namespace GoogleSheets {
     public string GetHelp(){
       string s = "";
       s +=
-        "<mirorel:info title='[rss:attr | " + Util.GetFunctionName(this) + "()]'" +
+        "<mirorel:info title='[rss:attr | " + ErrorContext.GetFunctionName(this) + "()]'" +
             " desc='Returns the directory name from the path represented by the "+
           "attribute value.'"+ ">"+
           "<ns prefix='Path'" +
@@ -19,9 +19,9 @@ namespace GoogleSheets {
     /// Directory part of a path; an empty attribute gives the empty string.
     /// </summary>
     public override string Evaluate(string av, string[] toks){
-      if(!Util.fY(av)){
+      if(!ErrorContext.fY(av)){
         try {
-          return Util.Pi(av);
+          return ErrorContext.Pi(av);
         } catch(Exception){
           int si = Math.Max(av.LastIndexOf("\\"), av.LastIndexOf("/"));
           string s2 = av;

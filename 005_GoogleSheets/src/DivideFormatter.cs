@@ -5,7 +5,7 @@ namespace GoogleSheets {
     public string GetHelp(){
       string s = "";
       s +=
-        "<mirorel:info title='[rss:attr | " + Util.GetFunctionName(this) + "([value])]'" +
+        "<mirorel:info title='[rss:attr | " + ErrorContext.GetFunctionName(this) + "([value])]'" +
             " desc='Returns the result of dividing the numeric attribute value by the " +
             "specified value of the parameter.'"+ ">"+
           "<ns prefix=Math"+
@@ -23,15 +23,15 @@ namespace GoogleSheets {
     /// </summary>
     public override string Evaluate(string av, string[] toks){
       // parameters
-      double num1 = Util.YU(av, 0);
+      double num1 = ErrorContext.YU(av, 0);
       // With no parameter the divisor is 2, and a divisor that cannot be parsed also becomes 2.
       double num2 = 2;
       if(toks != null && toks.Length > 0){
-        num2 = Util.YU(toks[0], 2);
+        num2 = ErrorContext.YU(toks[0], 2);
       }
       // Dividing by zero does not throw, because double division gives Infinity or NaN, which is
       // then formatted.
-      return Util.fa(num1 / num2);
+      return ErrorContext.fa(num1 / num2);
     }
   }
 

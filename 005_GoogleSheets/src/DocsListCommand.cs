@@ -10,8 +10,8 @@ namespace GoogleSheets{
 		public void Execute(IRequestContext context){
 			// Only the first command run in a context sets up the error context; later runs reuse
 			// it.
-			if (!Util.IsInitialized()) {
-				Util.Initialize(context, null);
+			if (!ErrorContext.IsInitialized()) {
+				ErrorContext.Initialize(context, null);
 			}
 			Config = context;
 			string authToken = GetAuthToken(context, DocumentKindTerm);
@@ -20,20 +20,20 @@ namespace GoogleSheets{
 			string folderName = context.GetInput("foldername");
 			// A folder id wins over a folder name, so the name lookup is skipped whenever an id is
 			// given.
-			if (!Util.IsNullOrEmpty(folderId)) {
+			if (!ErrorContext.IsNullOrEmpty(folderId)) {
 				if (folderId.Contains("/")) {
 					folderId = StringHelper.SubstringFrom(folderId, folderId.LastIndexOf("/") + 1);
 				}
 				url = url + "/" + folderId + "/contents";
-			} else if (!Util.IsNullOrEmpty(folderName)) {
+			} else if (!ErrorContext.IsNullOrEmpty(folderName)) {
 				// The name must first be resolved to an id, which costs an extra request before
 				// listing starts.
 				string foundId = FindEntryId(context, folderName, true);
-				url = url + "/" + Util.UrlEncode(foundId) + "/contents";
+				url = url + "/" + ErrorContext.UrlEncode(foundId) + "/contents";
 			}
 			// An unknown doctype, including the advertised "all", adds no category filter, so
 			// every kind is listed.
-			if (!Util.IsNullOrEmpty(context.GetInput("doctype"))) {
+			if (!ErrorContext.IsNullOrEmpty(context.GetInput("doctype"))) {
 				string docType = context.GetInput("doctype").ToLower();
 				if (docType.Equals("docs")) {
 					url += "/-/document";
@@ -53,7 +53,7 @@ namespace GoogleSheets{
 			url += "?showroot=true";
 			// Values above 100 are capped at 100 per page, but the loop below still stops only
 			// after maxResults items. A larger request can therefore span several pages.
-			int maxResults = Util.ToInt(context.GetInput("maxresults"));
+			int maxResults = ErrorContext.ToInt(context.GetInput("maxresults"));
 			if (maxResults > 100) {
 				url += "&max-results=100";
 			} else {
@@ -66,35 +66,35 @@ namespace GoogleSheets{
 			string reader = context.GetInput("reader");
 			string startModified = context.GetInput("startmodifieddate");
 			string endModified = context.GetInput("endmodifieddate");
-			if (!Util.IsNullOrEmpty(title)) {
-				url = url + "&title=" + Util.UrlEncode(title);
+			if (!ErrorContext.IsNullOrEmpty(title)) {
+				url = url + "&title=" + ErrorContext.UrlEncode(title);
 			}
-			if (Util.ToBool(context.GetInput("titleexact"), false)) {
+			if (ErrorContext.ToBool(context.GetInput("titleexact"), false)) {
 				url += "&title-exact=true";
 			}
-			if (!Util.IsNullOrEmpty(startModified)) {
+			if (!ErrorContext.IsNullOrEmpty(startModified)) {
 				url = url + "&edited-min=" + FormatDate(startModified);
 			}
-			if (!Util.IsNullOrEmpty(endModified)) {
+			if (!ErrorContext.IsNullOrEmpty(endModified)) {
 				url = url + "&edited-max=" + FormatDate(endModified);
 			}
-			if (Util.ToBool(context.GetInput("showdeleted"), false)) {
+			if (ErrorContext.ToBool(context.GetInput("showdeleted"), false)) {
 				url += "&showdeleted=true";
 			}
-			if (Util.ToBool(context.GetInput("showfolders"), false)) {
+			if (ErrorContext.ToBool(context.GetInput("showfolders"), false)) {
 				url += "&showfolders=true";
 			}
-			if (!Util.IsNullOrEmpty(owner)) {
-				url = url + "&owner=" + Util.UrlEncode(owner);
+			if (!ErrorContext.IsNullOrEmpty(owner)) {
+				url = url + "&owner=" + ErrorContext.UrlEncode(owner);
 			}
-			if (!Util.IsNullOrEmpty(writer)) {
-				url = url + "&writer=" + Util.UrlEncode(writer);
+			if (!ErrorContext.IsNullOrEmpty(writer)) {
+				url = url + "&writer=" + ErrorContext.UrlEncode(writer);
 			}
-			if (!Util.IsNullOrEmpty(reader)) {
-				url = url + "&reader=" + Util.UrlEncode(reader);
+			if (!ErrorContext.IsNullOrEmpty(reader)) {
+				url = url + "&reader=" + ErrorContext.UrlEncode(reader);
 			}
-			if (!Util.IsNullOrEmpty(query)) {
-				url = url + "&q=" + Util.UrlEncode(query);
+			if (!ErrorContext.IsNullOrEmpty(query)) {
+				url = url + "&q=" + ErrorContext.UrlEncode(query);
 			}
 			string pageUrl = url;
 			int itemNumber = 1;
@@ -106,7 +106,7 @@ namespace GoogleSheets{
 				} catch (ApiException ex) {
 					// The response is still empty whenever the send throws, so in practice the
 					// exception itself is what gets wrapped.
-					if (!Util.IsNullOrEmpty(response)) {
+					if (!ErrorContext.IsNullOrEmpty(response)) {
 						throw new ParameterMissingException(response);
 					}
 					throw new ParameterMissingException(ex);
@@ -158,7 +158,7 @@ namespace GoogleSheets{
 						break;
 					}
 				}
-			} while (!Util.IsNullOrEmpty(pageUrl));
+			} while (!ErrorContext.IsNullOrEmpty(pageUrl));
 		}
 
 		public string GetInfo(){

@@ -23,15 +23,15 @@ namespace GoogleSheets{
 		}
 
 		public void Execute(IRequestContext context){
-			if (!Util.IsInitialized()) {
-				Util.Initialize(context, null);
+			if (!ErrorContext.IsInitialized()) {
+				ErrorContext.Initialize(context, null);
 			}
 			Config = context;
 			string authToken = GetAuthToken(context, DocumentKindTerm);
 			string url = DefaultFeedUrl;
 			// Accepts a bare id or a full https entry URL.
 			string id = ExtractId(context.GetInput("id"));
-			url = url + "/" + Util.UrlEncode(id);
+			url = url + "/" + ErrorContext.UrlEncode(id);
 			string newName = context.GetInput("newname");
 			string etag = context.GetInput("etag");
 			string response = null;
@@ -44,7 +44,7 @@ namespace GoogleSheets{
 			} catch (ApiException ex) {
 				// response is still null when the send throws, so this branch never fires. The
 				// exception is what gets wrapped.
-				if (!Util.IsNullOrEmpty(response)) {
+				if (!ErrorContext.IsNullOrEmpty(response)) {
 					throw new ParameterMissingException(response);
 				}
 				throw new ParameterMissingException(ex);
@@ -83,7 +83,7 @@ namespace GoogleSheets{
 			if (value == null) {
 				id = null;
 			} else if (value.StartsWith("https://")) {
-				string decoded = Util.UrlDecode(value);
+				string decoded = ErrorContext.UrlDecode(value);
 				string[] parts = decoded.Split(new char[] { '/' });
 				string last = parts[parts.Length - 1];
 				// The decoded text is searched, so "%3A" counts as ':' here.

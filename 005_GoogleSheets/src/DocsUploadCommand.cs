@@ -7,8 +7,8 @@ namespace GoogleSheets{
 	/// </summary>
 	class DocsUploadCommand:DocsServiceBase,IApiMethod{
 		public void Execute(IRequestContext context){
-			if (!Util.IsInitialized()) {
-				Util.Initialize(context, null);
+			if (!ErrorContext.IsInitialized()) {
+				ErrorContext.Initialize(context, null);
 			}
 			Config = context;
 			string uploadUrl = "https://docs.google.com/feeds/upload/create-session/default/private/full";
@@ -18,14 +18,14 @@ namespace GoogleSheets{
 			string folderName = context.GetInput("foldername");
 			// Resolves the target folder the same way the list command does: an id beats a name,
 			// and a URL is cut to its last segment.
-			if (!Util.IsNullOrEmpty(folderId)) {
+			if (!ErrorContext.IsNullOrEmpty(folderId)) {
 				if (folderId.Contains("/")) {
 					folderId = StringHelper.SubstringFrom(folderId, folderId.LastIndexOf("/") + 1);
 				}
 				url = url + "/" + folderId + "/contents";
-			} else if (!Util.IsNullOrEmpty(folderName)) {
+			} else if (!ErrorContext.IsNullOrEmpty(folderName)) {
 				string foundId = FindEntryId(context, folderName, true);
-				url = url + "/" + Util.UrlEncode(foundId) + "/contents";
+				url = url + "/" + ErrorContext.UrlEncode(foundId) + "/contents";
 			}
 			string contentType = null;
 			string type = context.GetInput("type");
@@ -35,17 +35,17 @@ namespace GoogleSheets{
 			// Without an explicit type, the type is inferred from what follows the last '.' in the
 			// local file name, or else in the name. A name with no dot yields the whole name as
 			// the type.
-			if (Util.IsNullOrEmpty(type)) {
-				if (!Util.IsNullOrEmpty(localFile)) {
+			if (ErrorContext.IsNullOrEmpty(type)) {
+				if (!ErrorContext.IsNullOrEmpty(localFile)) {
 					type = StringHelper.SubstringFrom(localFile, localFile.LastIndexOf('.') + 1);
-				} else if (!Util.IsNullOrEmpty(name)) {
+				} else if (!ErrorContext.IsNullOrEmpty(name)) {
 					type = StringHelper.SubstringFrom(name, name.LastIndexOf('.') + 1);
 				}
 			}
 			// Conversion into a native document is requested only for the office and tabular
 			// types. Every other type, known or not, is uploaded as-is.
 			string convert = "true";
-			if (!Util.IsNullOrEmpty(type)) {
+			if (!ErrorContext.IsNullOrEmpty(type)) {
 				string extension = type.ToLower();
 				if (extension.Equals("xls")) {
 					contentType = "application/vnd.ms-excel";
@@ -90,8 +90,8 @@ namespace GoogleSheets{
 			IFileService fileService = (IFileService)context.GetService("file.service");
 			// The name must be settled before the session request, since it travels in the Slug
 			// header.
-			if (Util.IsNullOrEmpty(name)) {
-				if (!Util.IsNullOrEmpty(localFile)) {
+			if (ErrorContext.IsNullOrEmpty(name)) {
+				if (!ErrorContext.IsNullOrEmpty(localFile)) {
 					try {
 						name = fileService.GetFileName(localFile);
 					} catch (System.IO.IOException ex) {
@@ -119,7 +119,7 @@ namespace GoogleSheets{
 			}
 			// A local file is preferred over data even though data is described as overriding it.
 			// An empty data string still counts as present and is sent.
-			if (!Util.IsNullOrEmpty(localFile)) {
+			if (!ErrorContext.IsNullOrEmpty(localFile)) {
 				response = SendRequestFull(UpdateAction, "", authToken, location, headers, localFile, contentType, "3.0");
 			} else if (data != null) {
 				response = SendRequestFull(UpdateAction, data, authToken, location, headers, "", contentType, "3.0");
@@ -141,7 +141,7 @@ namespace GoogleSheets{
 			// The table feed link exists only for spreadsheets. The id is the part before
 			// "/tables".
 			string spreadsheetId = result.GetValue(entry + "/link[@rel='http://schemas.google.com/spreadsheets/2006#tablesfeed']", "href");
-			if (!Util.IsNullOrEmpty(spreadsheetId)) {
+			if (!ErrorContext.IsNullOrEmpty(spreadsheetId)) {
 				// If "/tables" is absent, IndexOf returns -1, so the substring length passed here
 				// would be negative.
 				spreadsheetId = StringHelper.Substring(spreadsheetId, 0, spreadsheetId.IndexOf("/tables"));

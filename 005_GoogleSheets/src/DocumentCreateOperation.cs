@@ -26,9 +26,9 @@ namespace GoogleSheets
 			string parent;
 			string response;
 			RssDataQuery xpath;
-			if(Util.s())
+			if(ErrorContext.s())
 			{
-				Util.OU(l, null);
+				ErrorContext.OU(l, null);
 			}
 			agt = l;
 			s = GetAuthToken(l, DocsServiceBase.DocumentKindTerm);
@@ -38,24 +38,24 @@ namespace GoogleSheets
 			foldername = l.HY("foldername");
 			// folderid takes precedence over foldername; with neither given, the document is
 			// created at the feed root.
-			if(!Util.fY(folderid))
+			if(!ErrorContext.fY(folderid))
 			{
 				// For a full URL only the part after the last slash is kept; a bare id such as
 				// "folder:abc" is used as is.
 				folderid = folderid.Contains("/")  ?  StringHelper.SubstringFrom(folderid, folderid.LastIndexOf("/"))  :  folderid;
 				uri = uri + "/" + folderid + "/contents";
 			}
-			else if(!Util.fY(foldername))
+			else if(!ErrorContext.fY(foldername))
 			{
 				// The folder name is resolved to an id by searching entries, which is one extra
 				// request.
 				string id = FindEntryId(l, foldername, true);
-				uri = uri + "/" + Util.fV(id) + "/contents";
+				uri = uri + "/" + ErrorContext.fV(id) + "/contents";
 			}
 			
 			name = l.HY("name");
 			type = l.HY("type");
-			if( (Util.fY(name))  ||  (Util.fY(type)) )
+			if( (ErrorContext.fY(name))  ||  (ErrorContext.fY(type)) )
 				throw ApiErrorFactory.Create("DocsCreateException", "The name and the type of document must be specified.");
 			
 			// The type is lowercased into the kind term, so "Spreadsheet" gives
@@ -74,7 +74,7 @@ namespace GoogleSheets
 			}
 			catch (ApiException ex)
 			{
-				if(!Util.fY(response))
+				if(!ErrorContext.fY(response))
 				{
 					throw new ParameterMissingException(response);
 				}

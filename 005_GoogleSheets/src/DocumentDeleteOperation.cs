@@ -20,9 +20,9 @@ namespace GoogleSheets
 			string d;
 			string response;
 			ObjectMap param;
-			if(Util.s())
+			if(ErrorContext.s())
 			{
-				Util.OU(l, null);
+				ErrorContext.OU(l, null);
 			}
 			agt = l;
 
@@ -30,7 +30,7 @@ namespace GoogleSheets
 			name = l.HY("name");
 			
 			// At least one of name or id is needed; only name is passed to the lookup below.
-			if( (Util.fY(name)) && (Util.fY(id)) )
+			if( (ErrorContext.fY(name)) && (ErrorContext.fY(id)) )
 				throw ApiErrorFactory.Create("DocsDeleteException", "You must specify either name or Id.");
 	
 			s = GetAuthToken(l, DocsServiceBase.DocumentKindTerm);
@@ -38,14 +38,14 @@ namespace GoogleSheets
 			
 			// isfolder defaults to false and is passed to the lookup to choose between folders and
 			// documents.
-			isfolder = Util.Ys(l.HY("isfolder"), false);
+			isfolder = ErrorContext.Ys(l.HY("isfolder"), false);
 
 			// get document id
 			d = FindEntryId(l, name, isfolder);
 			
 			// rfc 2616 section 10.2.5 DELETE (ON SUCCESS) we don't have an etag to match (weak 
 			// validator) so we want to delete the document regardless of the version
-			uri = uri + "/" + Util.fV(d) + "?delete=true";
+			uri = uri + "/" + ErrorContext.fV(d) + "?delete=true";
 			
 			// use DELETE
 			response = null;
@@ -54,7 +54,7 @@ namespace GoogleSheets
 				param = new ObjectMap();
 				// With no etag the If-Match header is "*", which matches any version; a given etag
 				// limits the delete to that version.
-				if(Util.fY(l.HY("etag")))
+				if(ErrorContext.fY(l.HY("etag")))
 				{
 					param.p("If-Match", "*");
 				}
@@ -66,7 +66,7 @@ namespace GoogleSheets
 			}
 			catch (ApiException ex)
 			{
-				if(!Util.fY(response))
+				if(!ErrorContext.fY(response))
 				{
 					throw new ParameterMissingException(response);
 				}

@@ -28,7 +28,7 @@ namespace GoogleSheets
 			
 			// Unlike the other operations, which only initialise on this platform, export refuses
 			// to run.
-			if(Util.s())
+			if(ErrorContext.s())
 			{
 				throw ApiErrorFactory.Create("DocsExportException", "This operation is not supported in the GAE platform.");
 			}
@@ -52,7 +52,7 @@ namespace GoogleSheets
 			format = l.HY("format").ToLower();
 			charset = l.HY("charset");
 			
-			if( (Util.fY(name))  &&  (Util.fY(id)) )
+			if( (ErrorContext.fY(name))  &&  (ErrorContext.fY(id)) )
 				throw ApiErrorFactory.Create("DocsExportException", "You must specify either name or Id.");
 				
 			// get doc id
@@ -83,11 +83,11 @@ namespace GoogleSheets
 				}
 				else if(format.Equals("csv"))
 				{
-					link = link + "&exportFormat=csv&gid=" + Util.fV(l.HY("sheet"));
+					link = link + "&exportFormat=csv&gid=" + ErrorContext.fV(l.HY("sheet"));
 				}
 				else if(format.Equals("pdf"))
 				{
-					link = link + "&exportFormat=pdf&gid=" + Util.fV(l.HY("sheet"));
+					link = link + "&exportFormat=pdf&gid=" + ErrorContext.fV(l.HY("sheet"));
 				}
 				else if(format.Equals("ods"))
 				{
@@ -95,11 +95,11 @@ namespace GoogleSheets
 				}
 				else if(format.Equals("tsv"))
 				{
-					link = link + "&exportFormat=tsv&gid=" + Util.fV(l.HY("sheet"));
+					link = link + "&exportFormat=tsv&gid=" + ErrorContext.fV(l.HY("sheet"));
 				}
 				else if(format.Equals("html"))
 				{
-					link = link + "&exportFormat=html&gid=" + Util.fV(l.HY("sheet"));
+					link = link + "&exportFormat=html&gid=" + ErrorContext.fV(l.HY("sheet"));
 				}
 			}
 			//////////////////////////////////////////////
@@ -107,25 +107,25 @@ namespace GoogleSheets
 			//////////////////////////////////////////////
 			else if(ids[0].ToLower().Equals("document"))
 			{
-				link = codedocuments + Util.fV(ids[1]);
+				link = codedocuments + ErrorContext.fV(ids[1]);
 				// Documents send the format both as exportFormat and as format.
-				link = link  +  "&exportFormat=" + Util.fV(format)  +  "&format=" + Util.fV(format);
+				link = link  +  "&exportFormat=" + ErrorContext.fV(format)  +  "&format=" + ErrorContext.fV(format);
 			}
 			//////////////////////////////////////////////
 			// PRESENTATIONS
 			//////////////////////////////////////////////
 			else if(ids[0].ToLower().Equals("presentation"))
 			{
-				link = codepresentation + Util.fV(ids[1]);
-				link = link + "&exportFormat=" + Util.fV(format);
+				link = codepresentation + ErrorContext.fV(ids[1]);
+				link = link + "&exportFormat=" + ErrorContext.fV(format);
 			}
 			//////////////////////////////////////////////
 			// DRAWINGS
 			//////////////////////////////////////////////
 			else if(ids[0].ToLower().Equals("drawing"))
 			{
-				link = codedrawings + Util.fV(ids[1]);
-				link = link + "&exportFormat=" + Util.fV(format);
+				link = codedrawings + ErrorContext.fV(ids[1]);
+				link = link + "&exportFormat=" + ErrorContext.fV(format);
 			}
 			//////////////////////////////////////////////
 			// PDF - link from document data
@@ -133,7 +133,7 @@ namespace GoogleSheets
 			else if(ids[0].ToLower().Equals("pdf")  ||  ids[0].ToLower().Equals("file"))
 			{
 				s = l.HY("pdflink");
-				if(!Util.fY(s))
+				if(!ErrorContext.fY(s))
 				{
 					link = s;
 				}
@@ -151,13 +151,13 @@ namespace GoogleSheets
 			response = SendRequestWithVersion(GoogleServiceBase.GetAction, "", s, link, "3.0");
 			
 			// convert to bytes
-			if(Util.fY(charset))
+			if(ErrorContext.fY(charset))
 			{
-				data = Util.ak(response);
+				data = ErrorContext.ak(response);
 			}
 			else
 			{
-				data = Util.KL(response, charset);
+				data = ErrorContext.KL(response, charset);
 			}
 			
 			// An empty byte array is reported as an error before any file is written.
@@ -166,9 +166,9 @@ namespace GoogleSheets
 				throw ApiErrorFactory.Create("DocsExportException", "No data was returned from the export.");
 			}
 			
-			if(!Util.fY(l.HY("localfile")))
+			if(!ErrorContext.fY(l.HY("localfile")))
 			{
-				Util.E(l, data, l.HY("localfile"));
+				ErrorContext.E(l, data, l.HY("localfile"));
 			}
 			// size is the length in characters of the response string, which can differ from the
 			// number of bytes written.

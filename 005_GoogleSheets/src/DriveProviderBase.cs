@@ -27,31 +27,31 @@ namespace GoogleSheets {
       itemIndex = 0;
 
       // Make sure the resource Id is set
-      if(!Util.fY(Config.HY("ResourceId"))) {
+      if(!ErrorContext.fY(Config.HY("ResourceId"))) {
         ResourceId = Config.HY("ResourceId");
-      } else if(!Util.fY(Config.HY("Id"))) {
+      } else if(!ErrorContext.fY(Config.HY("Id"))) {
         ResourceId = Config.HY("Id");
       }
 
       // Set whether or not we are using team drives
-      if(Util.YP(Config.HY("TeamDriveSupport"), "true")) {
+      if(ErrorContext.YP(Config.HY("TeamDriveSupport"), "true")) {
         TeamDriveSupport = true;
       }
 
-      MaxRetries = Util.YD(Config.HY("MaximumRequestRetries"), 5);
-      RetryWaitSeconds = Util.YD(Config.HY("RetryWaitTime"), 2);
+      MaxRetries = ErrorContext.YD(Config.HY("MaximumRequestRetries"), 5);
+      RetryWaitSeconds = ErrorContext.YD(Config.HY("RetryWaitTime"), 2);
 
-      if(!Util.fY(Config.HY("OAuthAccessToken"))) {
+      if(!ErrorContext.fY(Config.HY("OAuthAccessToken"))) {
         AccessToken = Config.HY("OAuthAccessToken");
       } else
-      if(!Util.fY(Config.HY("authtoken"))) {
+      if(!ErrorContext.fY(Config.HY("authtoken"))) {
         AccessToken = Config.HY("authtoken");
       } else {
         throw DriveException.Create("Google Drive Exception", "You must supply the OAuthAccessToken.");
       }
       Connection.A("Bearer " + AccessToken);
 
-      if(Util.YP(Config.HY("OfflineTestsTcl"), "true")) {
+      if(ErrorContext.YP(Config.HY("OfflineTestsTcl"), "true")) {
         Connection.AT("HostName=http://127.0.0.1:" + Config.HY("RandomTclServerPort"));
       }
 
@@ -60,21 +60,21 @@ namespace GoogleSheets {
       if(n > 0) { Connection.Ak(n); }
 
       // Detect proxy settings, if indicated
-      if(Util.YP(Config.HY("proxy_auto"), "true")) {
+      if(ErrorContext.YP(Config.HY("proxy_auto"), "true")) {
         Connection.AT("RaiseProxyReadErrors=false");
         Connection.Rv(true);
       }
 
       // Set the proxy if indicated...
-      if(!Util.fY(Config.HY("proxy_server")) && !Config.HY("proxy_auto").Equals("true")) {
+      if(!ErrorContext.fY(Config.HY("proxy_server")) && !Config.HY("proxy_auto").Equals("true")) {
         Connection.Rk(Config.HY("proxy_server"));
-        if(!Util.fY(Config.HY("proxy_port"))) {
-          Connection.RC(Util.YD(Config.HY("proxy_port"), 0));
+        if(!ErrorContext.fY(Config.HY("proxy_port"))) {
+          Connection.RC(ErrorContext.YD(Config.HY("proxy_port"), 0));
         }
 
         // What kind of proxy authentication should we use?
         string authScheme = Config.HY("");
-        if(!Util.fY(authScheme)) {
+        if(!ErrorContext.fY(authScheme)) {
           if(StringHelper.EqualsIgnoreCase(authScheme, "basic")) { Connection.Rh(0);
           } else if(StringHelper.EqualsIgnoreCase(authScheme, "digest")) { Connection.Rh(1);
           } else if(StringHelper.EqualsIgnoreCase(authScheme, "proprietary")) { Connection.Rh(2);
@@ -84,17 +84,17 @@ namespace GoogleSheets {
         }
 
         // Specify proxy credentials if indicated
-        if(!Util.fY(Config.HY("proxy_user"))) {
+        if(!ErrorContext.fY(Config.HY("proxy_user"))) {
           Connection.RT(Config.HY("proxy_user"));
         }
-        if(!Util.fY(Config.HY("proxy_password"))) {
+        if(!ErrorContext.fY(Config.HY("proxy_password"))) {
           Connection.Rb(Config.HY("proxy_password"));
         }
 
         // If a proxy authorization string was indicated, use that in the 
         // header instead of username/password.
         String proxyAuthorization = Config.HY("proxy_authtoken");
-        if(!Util.fY(proxyAuthorization)) {
+        if(!ErrorContext.fY(proxyAuthorization)) {
           Connection.AT("ProxyAuthorization=" + proxyAuthorization);
         }
 
@@ -109,13 +109,13 @@ namespace GoogleSheets {
 
       // Set a firewall, if indicated
       string firewallHost = Config.HY("firewall_server");
-      if(!Util.fY(firewallHost)) {
+      if(!ErrorContext.fY(firewallHost)) {
         Connection.u();
         Connection.C(firewallHost);
         Connection.j(BoolParser.ToInt(Config.HY("firewall_port")));
 
         string firewallUser = Config.HY("firewall_user");
-        if(!Util.fY(firewallUser)) {
+        if(!ErrorContext.fY(firewallUser)) {
           Connection.g(firewallUser);
           Connection.F(Config.HY("firewall_password"));
         }
@@ -148,15 +148,15 @@ namespace GoogleSheets {
       // that needs to get logged.
       Connection.AT("TransferredRequest=On");
 
-      String logfile = Util.YI(Config.HY("logfile"),"");
-      if(!Util.fY(logfile)) {
+      String logfile = ErrorContext.YI(Config.HY("logfile"),"");
+      if(!ErrorContext.fY(logfile)) {
         LogWriter.ForFile(logfile).WriteFormat(2, "[Request] {0}", req);
       }
     }
 
     protected internal void LogResponse() {
-      String logfile = Util.YI(Config.HY("logfile"),"");
-      if(!Util.fY(logfile)) {
+      String logfile = ErrorContext.YI(Config.HY("logfile"),"");
+      if(!ErrorContext.fY(logfile)) {
         LogWriter.ForFile(logfile).WriteFormat(2, 
           "[Response] {0}", 
           Connection.AT("StatusLine")
@@ -194,18 +194,18 @@ namespace GoogleSheets {
       Config.ar("MIMEType",       Connection.Rx(x));
       Config.ar("CreatedTime",    Connection.RS(x));
       Config.ar("ModifiedTime",   Connection.Rl(x));
-      Config.ar("Size",           Util.ff(Connection.RZ(x)));
+      Config.ar("Size",           ErrorContext.ff(Connection.RZ(x)));
       Config.ar("OwnerName",      Connection.Rq(x));
       Config.ar("OwnerEmail",     Connection.Ru(x));
       Config.ar("Folder",         folder ? "TRUE" : "FALSE");
-      Config.ar("Starred",        Util.fx(Connection.AY(x)));
-      Config.ar("Trashed",        Util.fx(Connection.AA(x)));
-      Config.ar("Viewed",         Util.fx(Connection.Ae(x)));
+      Config.ar("Starred",        ErrorContext.fx(Connection.AY(x)));
+      Config.ar("Trashed",        ErrorContext.fx(Connection.AA(x)));
+      Config.ar("Viewed",         ErrorContext.fx(Connection.Ae(x)));
       Config.ar("ParentIds",      Connection.Rm(x));
       Config.ar("TeamDriveId",    Connection.AR(x));
 
       if(folder && 
-         !Util.Ys(Config.HY("skipChildren"), false)
+         !ErrorContext.Ys(Config.HY("skipChildren"), false)
       ) {
         while(true) {
           Connection.g();
@@ -218,12 +218,12 @@ namespace GoogleSheets {
           }
 
           string t = Connection.F();
-          if(Util.fY(t)) { break; }
+          if(ErrorContext.fY(t)) { break; }
         }
       }
 
-      Config.ar("ChildIds",   Util.fY(child_ids.ToString()) ? null : child_ids.ToString());
-      Config.ar("ChildLinks", Util.fY(child_links.ToString()) ? null : child_links.ToString());
+      Config.ar("ChildIds",   ErrorContext.fY(child_ids.ToString()) ? null : child_ids.ToString());
+      Config.ar("ChildLinks", ErrorContext.fY(child_links.ToString()) ? null : child_links.ToString());
     }
 
     internal void WriteTeamDriveMetadata(int x) {
@@ -343,7 +343,7 @@ namespace GoogleSheets {
 
       Connection.y();
 
-      string role  = Util.YI(context.HY("Role"),"");
+      string role  = ErrorContext.YI(context.HY("Role"),"");
       if(StringHelper.EqualsIgnoreCase(role,"READER")) {
         Connection.p(itemIndex, 0);
       } else if(StringHelper.EqualsIgnoreCase(role,"WRITER")) {
@@ -358,11 +358,11 @@ namespace GoogleSheets {
       }
 
       bool discover = false;
-      if(!Util.fY(context.HY("AllowFileDiscovery"))) {
-        discover = Util.YP(context.HY("AllowFileDiscovery"), "true");
+      if(!ErrorContext.fY(context.HY("AllowFileDiscovery"))) {
+        discover = ErrorContext.YP(context.HY("AllowFileDiscovery"), "true");
       }
 
-      string ptype = Util.YI(context.HY("Type"), "");
+      string ptype = ErrorContext.YI(context.HY("Type"), "");
       if(StringHelper.EqualsIgnoreCase(ptype,"USER")) {
         Connection.v(itemIndex, 0);
       } else if(StringHelper.EqualsIgnoreCase(ptype,"GROUP")) {
@@ -375,10 +375,10 @@ namespace GoogleSheets {
         Connection.y(itemIndex, discover);
       }
 
-      if(!Util.fY(context.HY("EmailAddress"))) {
+      if(!ErrorContext.fY(context.HY("EmailAddress"))) {
         Connection.L(itemIndex, context.HY("EmailAddress"));
       }
-      if(!Util.fY(context.HY("Domain"))) {
+      if(!ErrorContext.fY(context.HY("Domain"))) {
         Connection.d(itemIndex, context.HY("Domain"));
       }
 
@@ -392,7 +392,7 @@ namespace GoogleSheets {
       }
       id = Connection.RI(0);
 
-      if(!Util.fY(id)) {
+      if(!ErrorContext.fY(id)) {
         context.ar("Success", "TRUE");
         context.ar("PermissionId", id);
         context.ar("ResourceId", this.ResourceId);
@@ -425,7 +425,7 @@ namespace GoogleSheets {
       String id = "";
       try {
         LogRequest("AddTeamDrive");
-        id = Connection.yT(context.HY("Name"), Util.t());
+        id = Connection.yT(context.HY("Name"), ErrorContext.t());
       } finally {
         this.LogResponse();
       }
@@ -468,13 +468,13 @@ namespace GoogleSheets {
       Connection.n();
       Connection.AT("IncludeFolderProperties=true");
 
-      if(!Util.fY(context.HY("Description"))) {
+      if(!ErrorContext.fY(context.HY("Description"))) {
         Connection.O(itemIndex, context.HY("Description"));
       }
-      Connection.yd(itemIndex, Util.Ys(context.HY("Starred"), false));
+      Connection.yd(itemIndex, ErrorContext.Ys(context.HY("Starred"), false));
 
       String parentIds = "";
-      if(!Util.fY(context.HY("ParentIds"))) {
+      if(!ErrorContext.fY(context.HY("ParentIds"))) {
         parentIds = context.HY("ParentIds");
       }
 
@@ -486,7 +486,7 @@ namespace GoogleSheets {
         this.LogResponse();
       }
 
-      if(!Util.fY(newId)) {
+      if(!ErrorContext.fY(newId)) {
         context.ar("Success", "TRUE");
         context.ar("Id", newId);
       } else {
@@ -529,13 +529,13 @@ namespace GoogleSheets {
 
       Connection.n();
 
-      if(!Util.fY(context.HY("Description"))) {
+      if(!ErrorContext.fY(context.HY("Description"))) {
         Connection.O(itemIndex, context.HY("Description"));
       }
-      Connection.yd(itemIndex, Util.Ys(context.HY("Starred"), false));
-      Connection.C(itemIndex, Util.Ys(context.HY("Restricted"), false));
+      Connection.yd(itemIndex, ErrorContext.Ys(context.HY("Starred"), false));
+      Connection.C(itemIndex, ErrorContext.Ys(context.HY("Restricted"), false));
 
-      if(!Util.fY(context.HY("Parents"))) {
+      if(!ErrorContext.fY(context.HY("Parents"))) {
         Connection.yJ(itemIndex, context.HY("Parents"));
       }
 
@@ -550,7 +550,7 @@ namespace GoogleSheets {
         this.LogResponse();
       }
 
-      if(!Util.fY(newId)) {
+      if(!ErrorContext.fY(newId)) {
         context.ar("Success", "TRUE");
         context.ar("Id", newId);
       } else {
@@ -682,22 +682,22 @@ namespace GoogleSheets {
     public void Execute(IRequestContext context) {
       Configure(context); // Initialize the session
 
-      Connection.q(Util.YI(context.HY("localfile"), null));
-      Connection.u(Util.Ys(context.HY("Overwrite"), false));
+      Connection.q(ErrorContext.YI(context.HY("localfile"), null));
+      Connection.u(ErrorContext.Ys(context.HY("Overwrite"), false));
 
       try {
         LogRequest("DownloadFile");
 
-        Connection.yx(this.ResourceId, Util.YI(context.HY("FileFormat"),""));
+        Connection.yx(this.ResourceId, ErrorContext.YI(context.HY("FileFormat"),""));
       } finally {
         this.LogResponse();
       }
 
       if(Connection.E().Length > 0) {
         if(context.HY("Encoding").Equals("NONE")) {
-          context.ar("FileData", Util.aQ(Connection.E()));
+          context.ar("FileData", ErrorContext.aQ(Connection.E()));
         } else if(context.HY("Encoding").Equals("BASE64")) {
-          context.ar("FileData", Util.aU(Connection.E()));
+          context.ar("FileData", ErrorContext.aU(Connection.E()));
         }
       }
 
@@ -713,19 +713,19 @@ namespace GoogleSheets {
     public void Execute(IRequestContext context) {
       Configure(context); // Initialize the session
 
-      string localFile = Util.YI(context.HY("LocalFile"), "");
-      string fileData = Util.YI(context.HY("FileData"), "");
-      if(Util.fY(localFile) && Util.fY(fileData)) {
+      string localFile = ErrorContext.YI(context.HY("LocalFile"), "");
+      string fileData = ErrorContext.YI(context.HY("FileData"), "");
+      if(ErrorContext.fY(localFile) && ErrorContext.fY(fileData)) {
         throw DriveException.Create("Google Drive Exception", "You must specify either the LocalFile path or FileData.");
       }
       SetContent(Connection, context);
 
       Connection.n();
-      if(!Util.fY(context.HY("Description"))) {
+      if(!ErrorContext.fY(context.HY("Description"))) {
         Connection.O(itemIndex, context.HY("Description"));
       }
-      Connection.yd(itemIndex, Util.Ys(context.HY("Starred"), false));
-      if(!Util.fY(context.HY("ParentIds"))) {
+      Connection.yd(itemIndex, ErrorContext.Ys(context.HY("Starred"), false));
+      if(!ErrorContext.fY(context.HY("ParentIds"))) {
         Connection.yJ(itemIndex, context.HY("ParentIds"));
       }
 
@@ -737,7 +737,7 @@ namespace GoogleSheets {
         this.LogResponse();
       }
 
-      if(!Util.fY(newId)) {
+      if(!ErrorContext.fY(newId)) {
         context.ar("Success", "TRUE");
         context.ar("Id", newId);
       } else {
@@ -748,9 +748,9 @@ namespace GoogleSheets {
 
     /* The content to upload: the LocalFile, else the FileData in its Encoding (NONE or BASE64). */
     internal static void SetContent(HttpConnection connection, IRequestContext context) {
-      if(!Util.fY(context.HY("LocalFile"))) {
+      if(!ErrorContext.fY(context.HY("LocalFile"))) {
         connection.q(context.HY("LocalFile"));
-      } else if(!Util.fY(context.HY("FileData"))) {
+      } else if(!ErrorContext.fY(context.HY("FileData"))) {
         connection.E(StringHelper.EqualsIgnoreCase(context.HY("Encoding"), "NONE") ? TextCodec.RK(context.HY("FileData")) : TextCodec.DecodeBase64(context.HY("FileData")));
       }
     }
@@ -765,10 +765,10 @@ namespace GoogleSheets {
 
       UploadFileOperation.SetContent(Connection, context);
       Connection.n();
-      if(!Util.fY(context.HY("Description"))) {
+      if(!ErrorContext.fY(context.HY("Description"))) {
         Connection.O(itemIndex, context.HY("Description"));
       }
-      Connection.yd(itemIndex, Util.Ys(context.HY("Starred"), false));
+      Connection.yd(itemIndex, ErrorContext.Ys(context.HY("Starred"), false));
 
       string id = "";
       try {
@@ -778,8 +778,8 @@ namespace GoogleSheets {
         this.LogResponse();
       }
 
-      context.ar("Success", Util.fY(id) ? "FALSE" : "TRUE");
-      context.ar("Id", Util.YI(id, this.ResourceId));
+      context.ar("Success", ErrorContext.fY(id) ? "FALSE" : "TRUE");
+      context.ar("Id", ErrorContext.YI(id, this.ResourceId));
       context.le();
     }
   }
@@ -796,7 +796,7 @@ namespace GoogleSheets {
         string result = message;
         if (locale.Equals(CatalogMessageFormatter.m)) {
             string translated = this.translations.m(message);
-            if (!Util.fY(translated)) {
+            if (!ErrorContext.fY(translated)) {
                 result = translated;
             }
         }
@@ -827,19 +827,19 @@ namespace GoogleSheets {
     public void Execute(IRequestContext context) {
       Configure(context); // Initialize the session
 
-      if(!Util.fY(context.HY("NextPageToken"))) {
+      if(!ErrorContext.fY(context.HY("NextPageToken"))) {
         Connection.m(context.HY("NextPageToken"));
       }
 
-      int limit = Util.YD(context.HY("Limit"), -1);
-      int resultsSoFar = Util.YD(context.HY("ResultsSoFar"), 0);
+      int limit = ErrorContext.YD(context.HY("Limit"), -1);
+      int resultsSoFar = ErrorContext.YD(context.HY("ResultsSoFar"), 0);
       Connection.yU("pageSize", "" + (0 < limit && limit < 100 ? limit : 100));
 
       try {
         LogRequest("ListPermissions");
         Connection.AN(this.ResourceId);
       } catch (RequestException e) {
-          if(!Util.ar(e).Contains("not found")) {
+          if(!ErrorContext.ar(e).Contains("not found")) {
             throw e;
           }
       } finally {
@@ -882,8 +882,8 @@ namespace GoogleSheets {
         context.ar("Domain",            Connection.RR(x));
         context.ar("AllowFileDiscovery",allow);
 
-        if(x + 1 == Connection.m() && !Util.fY(nextPageToken) && 
-           !Util.YP(nextPageToken, context.HY("OldPageToken"))
+        if(x + 1 == Connection.m() && !ErrorContext.fY(nextPageToken) && 
+           !ErrorContext.YP(nextPageToken, context.HY("OldPageToken"))
         ) {
           context.ar("NextPageToken",  nextPageToken);
           context.ar("ResultsSoFar",   (resultsSoFar).ToString());
@@ -912,25 +912,25 @@ namespace GoogleSheets {
     public void Execute(IRequestContext context) {
       Configure(context); // Initialize the session
 
-      if(!Util.fY(context.HY("IncludeFiles"))) {
+      if(!ErrorContext.fY(context.HY("IncludeFiles"))) {
         Connection.AT("IncludeFiles=" + context.HY("IncludeFiles"));
       }
 
-      if(!Util.fY(context.HY("NextPageToken"))) {
+      if(!ErrorContext.fY(context.HY("NextPageToken"))) {
         Connection.Rj(context.HY("NextPageToken"));
       }
 
-      if(!Util.fY(context.HY("Query"))) {
+      if(!ErrorContext.fY(context.HY("Query"))) {
         Connection.yU("q", context.HY("Query"));
       }
 
-      if(!Util.fY(context.HY("OrderBy"))) {
+      if(!ErrorContext.fY(context.HY("OrderBy"))) {
         Connection.yU("orderBy", context.HY("OrderBy"));
       }
 
       if(TeamDriveSupport) {
         Connection.yU("includeTeamDriveItems", "true");
-        if(!Util.fY(context.HY("TeamDriveId"))) {
+        if(!ErrorContext.fY(context.HY("TeamDriveId"))) {
           Connection.yU("corpora", "teamDrive");
           Connection.yU("teamDriveId", context.HY("TeamDriveId"));
         } else {
@@ -938,19 +938,19 @@ namespace GoogleSheets {
         }
       }
 
-      int limit = Util.YD(context.HY("Limit"), -1);
-      int resultsSoFar = Util.YD(context.HY("ResultsSoFar"), 0);
+      int limit = ErrorContext.YD(context.HY("Limit"), -1);
+      int resultsSoFar = ErrorContext.YD(context.HY("ResultsSoFar"), 0);
       Connection.yU("pageSize", "" + (0 < limit && limit < 1000 ? limit : 1000));
 
       try {
         LogRequest("ListResources");
-        if(!Util.fY(context.HY("Id"))) {
+        if(!ErrorContext.fY(context.HY("Id"))) {
           Connection.AS(context.HY("Id"));
         } else {
           Connection.s();
         }
       } catch (RequestException e) {
-          if(!Util.ar(e).Contains("not found")) {
+          if(!ErrorContext.ar(e).Contains("not found")) {
             throw e;
           }
       } finally {
@@ -963,8 +963,8 @@ namespace GoogleSheets {
         resultsSoFar += 1;
         WriteFileMetadata(x); // Add resource to table
 
-        if(x + 1 == Connection.q() && (!(resultsSoFar >= limit && limit != -1)) && !Util.fY(nextPageToken) && 
-           !Util.YP(nextPageToken, context.HY("OldPageToken"))
+        if(x + 1 == Connection.q() && (!(resultsSoFar >= limit && limit != -1)) && !ErrorContext.fY(nextPageToken) && 
+           !ErrorContext.YP(nextPageToken, context.HY("OldPageToken"))
         ) {
           context.ar("NextPageToken",  nextPageToken);
           context.ar("ResultsSoFar",   (resultsSoFar).ToString());
@@ -993,24 +993,24 @@ namespace GoogleSheets {
     public void Execute(IRequestContext context) {
       Configure(context); // Initialize the session
 
-      if(!Util.fY(context.HY("NextPageToken"))) {
+      if(!ErrorContext.fY(context.HY("NextPageToken"))) {
         Connection.Ao(context.HY("NextPageToken"));
       }
 
-      if(!Util.fY(context.HY("Query"))) {
+      if(!ErrorContext.fY(context.HY("Query"))) {
         Connection.yU("q", context.HY("Query"));
       }
 
-      if(!Util.fY(context.HY("OrderBy"))) {
+      if(!ErrorContext.fY(context.HY("OrderBy"))) {
         Connection.yU("orderBy", context.HY("OrderBy"));
       }
 
-      if(!Util.fY(context.HY("DomainAdminAccess"))) {
+      if(!ErrorContext.fY(context.HY("DomainAdminAccess"))) {
         Connection.yU("useDomainAdminAccess", context.HY("DomainAdminAccess"));
       }
 
-      int limit = Util.YD(context.HY("Limit"), -1);
-      int resultsSoFar = Util.YD(context.HY("ResultsSoFar"), 0);
+      int limit = ErrorContext.YD(context.HY("Limit"), -1);
+      int resultsSoFar = ErrorContext.YD(context.HY("ResultsSoFar"), 0);
       Connection.yU("pageSize", "" + (0 < limit && limit < 100 ? limit : 100));
 
       try {
@@ -1028,8 +1028,8 @@ namespace GoogleSheets {
 
         if(x + 1 == Connection.B() && 
            (!(resultsSoFar >= limit && limit != -1)) && 
-           !Util.fY(nextPageToken) && 
-           !Util.YP(nextPageToken, context.HY("OldPageToken"))
+           !ErrorContext.fY(nextPageToken) && 
+           !ErrorContext.YP(nextPageToken, context.HY("OldPageToken"))
         ) {
           context.ar("NextPageToken",  nextPageToken);
           context.ar("ResultsSoFar",   (resultsSoFar).ToString());

@@ -22,7 +22,7 @@ namespace GoogleSheets
 		public string ToXml()
 		{
 			string result;
-			bool flag = Util.IsNullOrEmpty(this.address);
+			bool flag = ErrorContext.IsNullOrEmpty(this.address);
 			if (flag)
 			{
 				result = "";

@@ -24,7 +24,7 @@ namespace GoogleSheets {
     public override string Evaluate(string av, string[] toks){
       string s;
       if(toks.Length < 1){
-        throw new ApiException(Util.GetFunctionName(this), "You must set one parameter.");
+        throw new ApiException(ErrorContext.GetFunctionName(this), "You must set one parameter.");
       }
       // A null attribute throws here, because only the length is checked.
       if(av.Length <= 0){

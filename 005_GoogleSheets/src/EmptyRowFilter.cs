@@ -15,7 +15,7 @@ namespace GoogleSheets
 
 		public override void Initialize(IRequestContext a)
 		{
-			this.showEmptyRows = Util.Ys(a.HY("showemptyrows"), false);
+			this.showEmptyRows = ErrorContext.Ys(a.HY("showemptyrows"), false);
 		}
 
 		public override void OnRow(Item a)

@@ -30,7 +30,7 @@ namespace GoogleSheets {
       string istrue;
       string isfalse;
       if(toks.Length < 1){
-        throw new ApiException(Util.GetFunctionName(this), "You must set at least one parameter.");
+        throw new ApiException(ErrorContext.GetFunctionName(this), "You must set at least one parameter.");
       }else{
         // The null checks here never matter, because toks.Length was already read above.
         istrue = ((toks != null && toks.Length > 1 ) ? toks[1] : "true");

@@ -6,9 +6,9 @@ namespace GoogleSheets
 	{
 		public void Execute(IRequestContext context)
 		{
-			if (Util.s())
+			if (ErrorContext.s())
 			{
-				Util.OU(context, null);
+				ErrorContext.OU(context, null);
 			}
 			this.agt = context;
 
@@ -17,7 +17,7 @@ namespace GoogleSheets
 			try
 			{
 				ObjectMap headers = new ObjectMap();
-				if (!Util.fY(context.HY("etag")))
+				if (!ErrorContext.fY(context.HY("etag")))
 				{
 					headers.p("If-Match", context.HY("etag"));
 				}
@@ -32,7 +32,7 @@ namespace GoogleSheets
 			{
 				// When the call fails, the response body is raised if there is one, and the
 				// exception is raised otherwise.
-				if (!Util.fY(response))
+				if (!ErrorContext.fY(response))
 				{
 					throw new ParameterMissingException(response);
 				}

@@ -6,9 +6,9 @@ namespace GoogleSheets
 	{
 		public void Execute(IRequestContext context)
 		{
-			if (Util.s())
+			if (ErrorContext.s())
 			{
-				Util.OU(context, null);
+				ErrorContext.OU(context, null);
 			}
 			this.agt = context;
 
@@ -17,7 +17,7 @@ namespace GoogleSheets
 			string entry = "";
 			// A raw entry supplied by the caller takes precedence, and all the separate entry
 			// inputs are then ignored.
-			if (!Util.fY(context.HY("entry")))
+			if (!ErrorContext.fY(context.HY("entry")))
 			{
 				entry = context.HY("entry");
 			}
@@ -32,7 +32,7 @@ namespace GoogleSheets
 			}
 			catch (ApiException ex)
 			{
-				if (!Util.fY(response))
+				if (!ErrorContext.fY(response))
 				{
 					throw new ParameterMissingException(response);
 				}
@@ -57,33 +57,33 @@ namespace GoogleSheets
 			string authorEmail = context.HY("authoremail");
 			builder.bH("<?xml version='1.0' encoding='utf-8'?>");
 			builder.bH("<entry xmlns='http://www.w3.org/2005/Atom'>");
-			if (!Util.fY(title))
+			if (!ErrorContext.fY(title))
 			{
-				builder.bH("<title>" + Util.fD(title) + "</title>");
+				builder.bH("<title>" + ErrorContext.fD(title) + "</title>");
 			}
-			if (!Util.fY(subtitle))
+			if (!ErrorContext.fY(subtitle))
 			{
-				builder.bH("<subtitle>" + Util.fD(subtitle) + "</subtitle>");
+				builder.bH("<subtitle>" + ErrorContext.fD(subtitle) + "</subtitle>");
 			}
 			// The author element is written when either a name or an e-mail is present.
-			if (!Util.fY(authorName) || !Util.fY(authorEmail))
+			if (!ErrorContext.fY(authorName) || !ErrorContext.fY(authorEmail))
 			{
 				builder.bH("<author>");
-				if (!Util.fY(authorName))
+				if (!ErrorContext.fY(authorName))
 				{
-					builder.bH("<name>" + Util.fD(authorName) + "</name>");
+					builder.bH("<name>" + ErrorContext.fD(authorName) + "</name>");
 				}
-				if (!Util.fY(authorEmail))
+				if (!ErrorContext.fY(authorEmail))
 				{
-					builder.bH("<email>" + Util.fD(authorEmail) + "</email>");
+					builder.bH("<email>" + ErrorContext.fD(authorEmail) + "</email>");
 				}
 				builder.bH("</author>");
 			}
-			if (!Util.fY(content))
+			if (!ErrorContext.fY(content))
 			{
 				// The content type is lower-cased for the type attribute, as TEXT becomes "text".
 				// contenttype must be present whenever content is, or ToLower fails on null.
-				builder.bH("<content type='" + Util.fD(contentType.ToLower()) + "'>" + Util.fD(content) + "</content>");
+				builder.bH("<content type='" + ErrorContext.fD(contentType.ToLower()) + "'>" + ErrorContext.fD(content) + "</content>");
 			}
 			builder.bH("</entry>");
 			return builder.ToString();

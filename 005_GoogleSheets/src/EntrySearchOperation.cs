@@ -6,9 +6,9 @@ namespace GoogleSheets
 	{
 		public void Execute(IRequestContext context)
 		{
-			if (Util.s())
+			if (ErrorContext.s())
 			{
-				Util.OU(context, null);
+				ErrorContext.OU(context, null);
 			}
 			this.agt = context;
 
@@ -17,14 +17,14 @@ namespace GoogleSheets
 			string response = null;
 			// The query is passed through fV before being appended. With no query the URL ends in
 			// a bare "?".
-			string query = (Util.fY(context.HY("query")) ? "" : Util.fV(context.HY("query")));
+			string query = (ErrorContext.fY(context.HY("query")) ? "" : ErrorContext.fV(context.HY("query")));
 			try
 			{
 				response = this.SendRequest(GoogleServiceBase.GetAction, "", authToken, url + "?" + query);
 			}
 			catch (ApiException ex)
 			{
-				if (!Util.fY(response))
+				if (!ErrorContext.fY(response))
 				{
 					throw new ParameterMissingException(response);
 				}

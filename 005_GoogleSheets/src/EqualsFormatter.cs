@@ -5,7 +5,7 @@ namespace GoogleSheets {
     public string GetHelp(){
       string s = "";
       s +=
-        "<mirorel:info title='[rss:attr | " + Util.GetFunctionName(this) +
+        "<mirorel:info title='[rss:attr | " + ErrorContext.GetFunctionName(this) +
            "(value[, ifequals][, ifnotequals])]'" +
             " desc='Compares the attribute value with the first parameter value and " +
             "returns true (or ifequals) if they are equal and false (or ifnotequals) if they are not.'"+ ">"+
@@ -30,7 +30,7 @@ namespace GoogleSheets {
       string istrue = "true";
       string isfalse = "false";
       if(toks.Length < 1){
-        throw new ApiException(Util.GetFunctionName(this), "You must set at least one parameter.");
+        throw new ApiException(ErrorContext.GetFunctionName(this), "You must set at least one parameter.");
       }else{
         if(toks.Length > 1){ istrue = toks[1]; }
         if(toks.Length > 2){ isfalse = toks[2]; }

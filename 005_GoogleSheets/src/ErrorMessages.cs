@@ -33,7 +33,7 @@ namespace GoogleSheets {
                     if (source.Equals(CatalogMessageFormatter.m))
                     {
                          string val = javaMap.m(dest);
-                         if (!Util.fY(val))
+                         if (!ErrorContext.fY(val))
                          {
                               retVal = val;
                          }

@@ -99,7 +99,7 @@ namespace GoogleSheets
       if (null != RetryPaths && RetryPaths.Contains(path))
       {
         NotFoundError rule = this.RetryRules.K(this.RetryPaths.IndexOf(path));
-        if (Util.YP(rule.h(), "CONTAINS"))
+        if (ErrorContext.YP(rule.h(), "CONTAINS"))
         {
           if (-1 < value.IndexOf(rule.E()))
           {
@@ -115,13 +115,13 @@ namespace GoogleSheets
       {
         if (null == this.errorCodes)
           this.errorCodes = new GrowableList<string>();
-        errorCodes.Add(Util.fT(value));
+        errorCodes.Add(ErrorContext.fT(value));
       }
       if (0 < value.Length && this.MessagePaths.Contains(path))
       {
         if (null == this.errorMessages)
           this.errorMessages = new GrowableList<string>();
-        this.errorMessages.Add(Util.fT(value));
+        this.errorMessages.Add(ErrorContext.fT(value));
       }
     }
 
@@ -151,7 +151,7 @@ namespace GoogleSheets
       }
       if (0 < settings.HG("errorretrypath") && settings.HG("errorretrypath") == settings.HG("errorretryvalue")) {
 		  string match = "EQUALS";
-		  if (!Util.fY(settings.Hr("retrymatch")) && Util.YP(settings.Hr("retrymatch"), "CONTAINS")) {
+		  if (!ErrorContext.fY(settings.Hr("retrymatch")) && ErrorContext.YP(settings.Hr("retrymatch"), "CONTAINS")) {
 			  match = "CONTAINS";
 		  }
 		  this.RetryRules = new GrowableList<NotFoundError>();
@@ -161,10 +161,10 @@ namespace GoogleSheets
 			rule.u(settings.Yk("errorretrypath", i));
 			rule.y(settings.Yk("errorretryvalue", i));
 			if (settings.HG("errormaxreqretries") > i) {
-				rule.s(Util.YD(settings.Hr("errormaxreqretries"), -1));
+				rule.s(ErrorContext.YD(settings.Hr("errormaxreqretries"), -1));
 			}
 			if (settings.HG("errorretrywaittime") > i) {
-				rule.F(Util.YD(settings.Hr("errorretrywaittime"), -1));
+				rule.F(ErrorContext.YD(settings.Hr("errorretrywaittime"), -1));
 			}
 			rule.B(match);
 			this.RetryPaths.Add(rule.h());
@@ -194,7 +194,7 @@ namespace GoogleSheets
 		  }
       }
 
-      if (Util.aM(initialValue, "/", true))
+      if (ErrorContext.aM(initialValue, "/", true))
       {
         initialValue = StringHelper.Substring(initialValue, 0, initialValue.Length - 1);
       }

@@ -21,11 +21,11 @@ namespace GoogleSheets {
     /// </summary>
     public override string Evaluate(string av, string[] toks){
       if(toks.Length < 2){
-        throw new ApiException(Util.GetFunctionName(this), "You passed an incorrect number of arguments to " + Util.GetFunctionName(this));
+        throw new ApiException(ErrorContext.GetFunctionName(this), "You passed an incorrect number of arguments to " + ErrorContext.GetFunctionName(this));
       }else{
         // Only the first character of each token is used, so empty tokens are rejected.
         if(toks[0].Length <= 0 || toks[1].Length <= 0){
-          throw new ApiException(Util.GetFunctionName(this), "You passed incorrect arguments to " + Util.GetFunctionName(this));
+          throw new ApiException(ErrorContext.GetFunctionName(this), "You passed incorrect arguments to " + ErrorContext.GetFunctionName(this));
         }
       }
       string escaped = "";

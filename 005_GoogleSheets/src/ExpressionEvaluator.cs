@@ -20,11 +20,11 @@ namespace GoogleSheets {
     /// </summary>
     public string EvaluateExpression(string[] av, string[] toks){
       if(toks.Length < 1){
-        throw new ApiException(Util.GetFunctionName(this), "You must set one parameter.");
+        throw new ApiException(ErrorContext.GetFunctionName(this), "You must set one parameter.");
       }
       string expression = toks[0];
       // An empty expression is returned as it is, without being parsed.
-      if(Util.fY(expression)){
+      if(ErrorContext.fY(expression)){
         return expression;
       }
       try{
@@ -42,7 +42,7 @@ namespace GoogleSheets {
         // A positive parse position adds the expression and a caret line under the failing column,
         // since the position counts from 1.
         if(e.GetPosition() > 0){
-          err += Util.ary + expression + Util.ary;
+          err += ErrorContext.ary + expression + ErrorContext.ary;
           for(int i=0; i<e.GetPosition()-1; i++){
             err += " ";
           }

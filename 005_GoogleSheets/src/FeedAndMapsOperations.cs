@@ -44,9 +44,9 @@ namespace GoogleSheets
 
 			// When the check holds, the context is handed to the error helper before any work is
 			// done; the same preamble starts every operation here.
-			bool doorExpression = Util.s();
+			bool doorExpression = ErrorContext.s();
 			if (doorExpression)
-				Util.OU(currentOperationState, null);
+				ErrorContext.OU(currentOperationState, null);
 			
 			this.agt = currentOperationState;
 
@@ -57,7 +57,7 @@ namespace GoogleSheets
             insertURL = null;
             // A non-empty 'entry' input is sent as the request body unchanged, and the title,
             // content and subtitle inputs are then ignored.
-            doorExpression = Util.fY(currentOperationState.HY("entry"));
+            doorExpression = ErrorContext.fY(currentOperationState.HY("entry"));
 			if (!doorExpression)
 			{
 				keyValuePairList = currentOperationState.HY("entry");
@@ -75,7 +75,7 @@ namespace GoogleSheets
 					// The request variable is still null here, because the assignment never
 					// completed when SendRequest threw, so this check always takes the second
 					// branch and wraps the ApiException.
-					doorExpression = Util.fY(insertURL);
+					doorExpression = ErrorContext.fY(insertURL);
 					if (!doorExpression)
 					{
 						throw new ParameterMissingException(insertURL);
@@ -105,7 +105,7 @@ namespace GoogleSheets
                     {
                         // An empty input keeps the current value, so a field can be left out
                         // without being cleared.
-                        doorExpression = Util.fY(currentOperationState.HY("content"));
+                        doorExpression = ErrorContext.fY(currentOperationState.HY("content"));
                         if (!doorExpression)
                         {
                             // The text inside this element is matched by a plain string Replace on
@@ -113,7 +113,7 @@ namespace GoogleSheets
                             // followed by the closing tag is replaced, and an element whose old
                             // text differs from its serialized form will not be found.
                             insertURL = insertURL.Replace(links.oH(i) + "</content>", 
-                                Util.fD(currentOperationState.HY("content")) + "</content>");
+                                ErrorContext.fD(currentOperationState.HY("content")) + "</content>");
                         }
                     }
                     else
@@ -121,14 +121,14 @@ namespace GoogleSheets
                         doorExpression = links.oi(i).ToLower().Equals("title");
                         if (doorExpression)
                         {
-                            doorExpression = Util.fY(currentOperationState.HY("title"));
+                            doorExpression = ErrorContext.fY(currentOperationState.HY("title"));
                             if (!doorExpression)
                             {
                                 // Same rule as for content: the old title text plus its closing
                                 // tag is swapped for the new value, and an empty title input
                                 // leaves the entry untouched.
                                 insertURL = insertURL.Replace(links.oH(i) + "</title>", 
-                                    Util.fD(currentOperationState.HY("title")) + "</title>");
+                                    ErrorContext.fD(currentOperationState.HY("title")) + "</title>");
                             }
                         }
                         else
@@ -136,11 +136,11 @@ namespace GoogleSheets
                             doorExpression = links.oi(i).ToLower().Equals("subtitle");
                             if (doorExpression)
                             {
-                                doorExpression = Util.fY(currentOperationState.HY("subtitle"));
+                                doorExpression = ErrorContext.fY(currentOperationState.HY("subtitle"));
                                 if (!doorExpression)
                                 {
                                     insertURL = insertURL.Replace(links.oH(i) + "</subtitle>", 
-                                       Util.fD(currentOperationState.HY("subtitle")) + "</subtitle>");   
+                                       ErrorContext.fD(currentOperationState.HY("subtitle")) + "</subtitle>");   
                                 }
                             }
                         }
@@ -160,7 +160,7 @@ namespace GoogleSheets
 			{
 				// As with the fetch above, the response variable was cleared just before the call
 				// and the throw prevents assignment, so the exception itself is what gets wrapped.
-				doorExpression = Util.fY(insertURL);
+				doorExpression = ErrorContext.fY(insertURL);
 				if (!doorExpression)
 				{
 					throw new ParameterMissingException(insertURL);
@@ -286,9 +286,9 @@ namespace GoogleSheets
 
             bool condition;
 
-			condition = Util.s();
+			condition = ErrorContext.s();
 			if (condition)
-				Util.OU(currentOperationState, null);
+				ErrorContext.OU(currentOperationState, null);
 
 			this.agt = currentOperationState;
 
@@ -298,37 +298,37 @@ namespace GoogleSheets
             serviceUrl.bH("http://maps.googleapis.com/maps/api/directions/xml?sensor=false");
 
 			//Required
-			condition = Util.fY(currentOperationState.HY("origin")) || Util.fY(currentOperationState.HY("destination"));
+			condition = ErrorContext.fY(currentOperationState.HY("origin")) || ErrorContext.fY(currentOperationState.HY("destination"));
 			if (!condition)
 			{
 				serviceUrl.bH("&origin=");
-				serviceUrl.bH(Util.fV(currentOperationState.HY("origin")));
+				serviceUrl.bH(ErrorContext.fV(currentOperationState.HY("origin")));
 				serviceUrl.bH("&destination=");
-				serviceUrl.bH(Util.fV(currentOperationState.HY("destination")));
+				serviceUrl.bH(ErrorContext.fV(currentOperationState.HY("destination")));
 			}
 			else
 				throw ApiErrorFactory.Create("DirectionsException", "The origins and the destinations must be specified.", new object[0]);
 			
 			//Optional
 			mode = currentOperationState.HY("mode");
-			condition = Util.fY(mode);
+			condition = ErrorContext.fY(mode);
 			if (!condition)
 			{
 				serviceUrl.bH("&mode=");
 				// The value sent is lower-cased, while the row's travel_mode keeps the value as
 				// given; when mode is empty, travel_mode reports DRIVING.
-				serviceUrl.bH(Util.fV(currentOperationState.HY("mode").ToLower()));
+				serviceUrl.bH(ErrorContext.fV(currentOperationState.HY("mode").ToLower()));
 			}
 			else
 				mode = "DRIVING";
             
-			condition = Util.fY(currentOperationState.HY("waypoints"));
+			condition = ErrorContext.fY(currentOperationState.HY("waypoints"));
 			if(!condition)
 			{
 				serviceUrl.bH("&waypoints=");
 				// Only the exact lower-case string "true" turns optimisation on; "True" or "yes"
 				// leave the waypoints in the given order.
-				condition = Util.fY(currentOperationState.HY("waypoints_optimize")) || !currentOperationState.HY("waypoints_optimize").Equals("true");
+				condition = ErrorContext.fY(currentOperationState.HY("waypoints_optimize")) || !currentOperationState.HY("waypoints_optimize").Equals("true");
 				if(!condition)
 				{
 					// The optimize prefix must come first in the waypoints value, before the
@@ -337,42 +337,42 @@ namespace GoogleSheets
 				}
 				// The waypoints list is lower-cased and then escaped, so the pipe separators are
 				// escaped along with the addresses.
-				serviceUrl.bH(Util.fV(currentOperationState.HY("waypoints").ToLower()));
+				serviceUrl.bH(ErrorContext.fV(currentOperationState.HY("waypoints").ToLower()));
 			}    
 			
-            condition = Util.fY(currentOperationState.HY("alternatives"));
+            condition = ErrorContext.fY(currentOperationState.HY("alternatives"));
 			if (!condition)
 			{
 				serviceUrl.bH("&alternatives=");
-				serviceUrl.bH(Util.fV(currentOperationState.HY("alternatives").ToLower()));
+				serviceUrl.bH(ErrorContext.fV(currentOperationState.HY("alternatives").ToLower()));
 			}
 			
-            condition = Util.fY(currentOperationState.HY("avoid"));
+            condition = ErrorContext.fY(currentOperationState.HY("avoid"));
 			if (!condition)
 			{
 				serviceUrl.bH("&avoid=");
-				serviceUrl.bH(Util.fV(currentOperationState.HY("avoid").ToLower()));
+				serviceUrl.bH(ErrorContext.fV(currentOperationState.HY("avoid").ToLower()));
 			}
            
-			condition = Util.fY(currentOperationState.HY("units"));
+			condition = ErrorContext.fY(currentOperationState.HY("units"));
 			if (!condition)
 			{
 				serviceUrl.bH("&units=");
-				serviceUrl.bH(Util.fV(currentOperationState.HY("units").ToLower()));
+				serviceUrl.bH(ErrorContext.fV(currentOperationState.HY("units").ToLower()));
 			}
             
-			condition = Util.fY(currentOperationState.HY("region"));
+			condition = ErrorContext.fY(currentOperationState.HY("region"));
 			if (!condition)
 			{
 				serviceUrl.bH("&region=");
-				serviceUrl.bH(Util.fV(currentOperationState.HY("region").ToLower()));
+				serviceUrl.bH(ErrorContext.fV(currentOperationState.HY("region").ToLower()));
 			}
 			
-			condition = Util.fY(currentOperationState.HY("language"));
+			condition = ErrorContext.fY(currentOperationState.HY("language"));
 			if (!condition)
 			{
 				serviceUrl.bH("&language=");
-				serviceUrl.bH(Util.fV(currentOperationState.HY("language").ToLower()));
+				serviceUrl.bH(ErrorContext.fV(currentOperationState.HY("language").ToLower()));
 			}
 
             response = new HttpClientSettings(currentOperationState.lG());
@@ -444,7 +444,7 @@ namespace GoogleSheets
                         // The Id counter runs across all routes and legs, so Ids stay unique
                         // within one response even when alternatives are returned.
                         j += 1;
-                        currentOperationState.ar("Id", Util.fP(j));
+                        currentOperationState.ar("Id", ErrorContext.fP(j));
 
                         // The row label restarts per route, so with alternatives two rows can
                         // share a label such as "Leg1 Step1"; the Id is the value that tells them
@@ -575,9 +575,9 @@ namespace GoogleSheets
 
             bool condition;
 
-            condition = Util.s();
+            condition = ErrorContext.s();
 			if (condition)
-				Util.OU(currentOperationState, null);
+				ErrorContext.OU(currentOperationState, null);
 
 			this.agt = currentOperationState;
 
@@ -589,47 +589,47 @@ namespace GoogleSheets
             serviceUrl.bH("http://maps.googleapis.com/maps/api/distancematrix/xml?sensor=false");
 			
 			//Required
-			condition = Util.fY(currentOperationState.HY("origins")) || Util.fY(currentOperationState.HY("destinations"));
+			condition = ErrorContext.fY(currentOperationState.HY("origins")) || ErrorContext.fY(currentOperationState.HY("destinations"));
 			if (!condition)
 			{
 				serviceUrl.bH("&origins=");
-				serviceUrl.bH(Util.fV(currentOperationState.HY("origins")));
+				serviceUrl.bH(ErrorContext.fV(currentOperationState.HY("origins")));
 				serviceUrl.bH("&destinations=");
-				serviceUrl.bH(Util.fV(currentOperationState.HY("destinations")));
+				serviceUrl.bH(ErrorContext.fV(currentOperationState.HY("destinations")));
 			}
 			else
 				throw ApiErrorFactory.Create("DistanceException", "The origins and the destinations must be specified.", new object[0]);
 
 			//Optional
             mode = currentOperationState.HY("mode");
-			condition = Util.fY(mode);
+			condition = ErrorContext.fY(mode);
 			if (!condition)
 			{
                 serviceUrl.bH("&mode=");
                 // Unlike the avoid, units and language values below, mode is lower-cased before
                 // sending.
-                serviceUrl.bH(Util.fV(currentOperationState.HY("mode").ToLower()));
+                serviceUrl.bH(ErrorContext.fV(currentOperationState.HY("mode").ToLower()));
 			}
             
-            condition = Util.fY(currentOperationState.HY("avoid"));
+            condition = ErrorContext.fY(currentOperationState.HY("avoid"));
 			if (!condition)
 			{
                 serviceUrl.bH("&avoid=");
-                serviceUrl.bH(Util.fV(currentOperationState.HY("avoid")));
+                serviceUrl.bH(ErrorContext.fV(currentOperationState.HY("avoid")));
 			}
 
-            condition = Util.fY(currentOperationState.HY("units"));
+            condition = ErrorContext.fY(currentOperationState.HY("units"));
 			if (!condition)
 			{
                 serviceUrl.bH("&units=");
-                serviceUrl.bH(Util.fV(currentOperationState.HY("units")));
+                serviceUrl.bH(ErrorContext.fV(currentOperationState.HY("units")));
 			}
             
-			condition = Util.fY(currentOperationState.HY("language"));
+			condition = ErrorContext.fY(currentOperationState.HY("language"));
 			if (!condition)
 			{
                 serviceUrl.bH("&language=");
-                serviceUrl.bH(Util.fV(currentOperationState.HY("language")));
+                serviceUrl.bH(ErrorContext.fV(currentOperationState.HY("language")));
 			}
             
             response.bJ(serviceUrl.ToString());
@@ -762,23 +762,23 @@ namespace GoogleSheets
             bool doorExpression = false;
             string key;
             string id;
-            doorExpression = Util.fY(currentOperationState.HY("id"));
+            doorExpression = ErrorContext.fY(currentOperationState.HY("id"));
             // A given id takes priority and no request is made: only the part after the last '/'
             // is kept and passed to the helper, so a full URL and a bare id both work.
             if (!doorExpression)
             {
                 id = currentOperationState.HY("id");
-                editlink = Util.fi(StringHelper.SubstringFrom(id, id.LastIndexOf("/") + 1));
+                editlink = ErrorContext.fi(StringHelper.SubstringFrom(id, id.LastIndexOf("/") + 1));
                 return editlink;
             }
             key = GetAuthToken(currentOperationState, DocumentKindTerm);
 
             // The title is escaped before it goes into the query string; folders are searched
             // through the folder category with showfolders on.
-            serviceUrl = DefaultFeedUrl + "?title=" + Util.fV(name);
+            serviceUrl = DefaultFeedUrl + "?title=" + ErrorContext.fV(name);
             if (isCollection)
             {
-                serviceUrl = DefaultFeedUrl + "/-/folder?showfolders=true&title=" + Util.fV(name);
+                serviceUrl = DefaultFeedUrl + "/-/folder?showfolders=true&title=" + ErrorContext.fV(name);
             }
             // Exact-title matching is requested from the service, and the loop below still
             // compares titles itself.
@@ -794,7 +794,7 @@ namespace GoogleSheets
             { 
                 // resultXml is still empty when the request throws, so the ApiException itself is
                 // wrapped.
-                doorExpression = Util.fY(resultXml); 
+                doorExpression = ErrorContext.fY(resultXml); 
                 if (!doorExpression) 
                 {
                     throw new ParameterMissingException(resultXml);
@@ -836,7 +836,7 @@ namespace GoogleSheets
             entry.bH("<category scheme='" + KindSchemeUri + "' term='" + kind + "'></category>");
             // Only the title is passed through the helper before it goes into the element text;
             // the kind is not.
-            entry.bH("<title>" + Util.fD(title) + "</title>");
+            entry.bH("<title>" + ErrorContext.fD(title) + "</title>");
             entry.bH("</entry>");
             return entry.ToString();
         }
@@ -850,7 +850,7 @@ namespace GoogleSheets
             entry.bH("<?xml version=\"1.0\" encoding=\"UTF-8\"?>");
             // The etag is placed into the gd:etag attribute without escaping.
             entry.bH("<entry xmlns='" + AtomNamespace + "' xmlns:docs='" + DocsNamespace + "' xmlns:gd='" + GdNamespace + "' gd:etag='" + etag + "'>");
-            entry.bH("<title>" + Util.fD(title) + "</title>");
+            entry.bH("<title>" + ErrorContext.fD(title) + "</title>");
             entry.bH("</entry>");
             return entry.ToString();
         }
@@ -873,7 +873,7 @@ namespace GoogleSheets
             }
             else
             {
-                entry.bH("<gAcl:scope type='" + scopeType + "' value='" + Util.fD(scopeValue) + "'/>");
+                entry.bH("<gAcl:scope type='" + scopeType + "' value='" + ErrorContext.fD(scopeValue) + "'/>");
             }
             entry.bH("</entry>");
             return entry.ToString();

@@ -24,11 +24,11 @@ namespace GoogleSheets
 		protected internal void WriteFeedOutputs(IRequestContext context, string title, string description, string response)
 		{
 			ObjectMap feedValues = new ObjectMap();
-			if (Util.fY(title))
+			if (ErrorContext.fY(title))
 			{
 				title = "Google Data Entry";
 			}
-			if (Util.fY(description))
+			if (ErrorContext.fY(description))
 			{
 				description = null;
 			}
@@ -139,15 +139,15 @@ namespace GoogleSheets
 					this.WriteLinkValues(context, path, namePrefix + name, feedValues);
 					this.WriteEntryList(context, this.DataRequest.SelectPaths(path, ""), this.DataRequest.GetCurrentContent(), feedValues);
 				}
-				else if (!Util.fY(this.DataRequest.GetCurrentText()))
+				else if (!ErrorContext.fY(this.DataRequest.GetCurrentText()))
 				{
 					if (feedValues == null)
 					{
-						context.ar(Util.fl(namePrefix + name) + "#", value);
+						context.ar(ErrorContext.fl(namePrefix + name) + "#", value);
 					}
 					else
 					{
-						feedValues.p(Util.fl(namePrefix + name), value);
+						feedValues.p(ErrorContext.fl(namePrefix + name), value);
 					}
 					this.WriteLinkValues(context, path, namePrefix + name, feedValues);
 				}
@@ -181,11 +181,11 @@ namespace GoogleSheets
 					value = (string)attributes.O("href");
 					if (feedValues == null)
 					{
-						context.ar(Util.fl(namePrefix + name) + "#", value);
+						context.ar(ErrorContext.fl(namePrefix + name) + "#", value);
 					}
 					else
 					{
-						feedValues.p(Util.fl(namePrefix + name), value);
+						feedValues.p(ErrorContext.fl(namePrefix + name), value);
 					}
 				}
 				else
@@ -208,11 +208,11 @@ namespace GoogleSheets
 				string attributeValue = (string)attributes.O(attributeName);
 				if (feedValues == null)
 				{
-					context.ar(Util.fl(name + "_" + attributeName) + "#", attributeValue);
+					context.ar(ErrorContext.fl(name + "_" + attributeName) + "#", attributeValue);
 				}
 				else
 				{
-					string key = Util.fl(name + "_" + attributeName);
+					string key = ErrorContext.fl(name + "_" + attributeName);
 					// Feed-level attributes collect into lists, because the same attribute name
 					// can appear on several feed elements.
 					if (feedValues.O(key) != null)
@@ -224,7 +224,7 @@ namespace GoogleSheets
 					{
 						ObjectList values = new ObjectList();
 						values.Add(attributeValue);
-						feedValues.p(Util.fl(name + "_" + attributeName), values);
+						feedValues.p(ErrorContext.fl(name + "_" + attributeName), values);
 					}
 				}
 			}

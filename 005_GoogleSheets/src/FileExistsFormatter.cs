@@ -18,14 +18,14 @@ namespace GoogleSheets {
     }
 
     /// <summary>
-    /// Returns caller-chosen strings depending on Util.PV for the path.
+    /// Returns caller-chosen strings depending on ErrorContext.PV for the path.
     /// </summary>
     public override string Evaluate(string av, string[] toks){
       string istrue = (toks != null && toks.Length > 0 ) ? toks[0] : "true";
       string isfalse = (toks != null && toks.Length > 1 ) ? toks[1] : "false";
       // The empty check comes first, so a blank path gives the not-exist value without touching
       // the filesystem.
-      return (!Util.fY(av) && Util.PV(av)) 
+      return (!ErrorContext.fY(av) && ErrorContext.PV(av)) 
           ? istrue
           : isfalse;
     }

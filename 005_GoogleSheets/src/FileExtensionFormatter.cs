@@ -3,7 +3,7 @@ namespace GoogleSheets {
     public string GetHelp(){
       string s = "";
       s +=
-        "<mirorel:info title='[rss:attr | " + Util.GetFunctionName(this) + "()]'" +
+        "<mirorel:info title='[rss:attr | " + ErrorContext.GetFunctionName(this) + "()]'" +
             " desc='Returns the file extension from the path represented by the " +
             "attribute value.'"+ ">"+
           "<ns prefix='Path'" +
@@ -17,7 +17,7 @@ namespace GoogleSheets {
     /// Extension including the leading dot, so "a.htm" gives ".htm"; a path without one gives "".
     /// </summary>
     public override string Evaluate(string av, string[] toks){
-      if(Util.fY(av)){ return ""; }
+      if(ErrorContext.fY(av)){ return ""; }
       return System.IO.Path.GetExtension(av);
     }
   }

@@ -3,7 +3,7 @@ namespace GoogleSheets {
     public string GetHelp(){
       string s = "";
       s +=
-        "<mirorel:info title='[rss:attr | " + Util.GetFunctionName(this) + "()]'" +
+        "<mirorel:info title='[rss:attr | " + ErrorContext.GetFunctionName(this) + "()]'" +
             " desc='Returns the file name from the path represented by the " +
             "attribute value.'"+ ">"+
           "<ns prefix='Path'" +
@@ -14,10 +14,10 @@ namespace GoogleSheets {
     }
 
     /// <summary>
-    /// Paths that pass Util.Pb give the empty string instead of their last segment.
+    /// Paths that pass ErrorContext.Pb give the empty string instead of their last segment.
     /// </summary>
     public override string Evaluate(string av, string[] toks){
-      if(Util.fY(av) || Util.Pb(av)){ return ""; }
+      if(ErrorContext.fY(av) || ErrorContext.Pb(av)){ return ""; }
       // Takes the text after the last separator, so "dir/a.txt" gives "a.txt".
       return System.IO.Path.GetFileName(av);
     }

@@ -3,7 +3,7 @@ namespace GoogleSheets {
     public string GetHelp(){
       string s = "";
       s +=
-        "<mirorel:info title='[rss:attr | " + Util.GetFunctionName(this) + "()]'" +
+        "<mirorel:info title='[rss:attr | " + ErrorContext.GetFunctionName(this) + "()]'" +
             " desc='Returns the file size from the path represented by the " +
             "attribute value.'"+ ">"+
           "<ns prefix='Path'" +
@@ -17,7 +17,7 @@ namespace GoogleSheets {
     /// Size in bytes of the file as a decimal string.
     /// </summary>
     public override string Evaluate(string av, string[] toks){
-      if(Util.fY(av)){ return ""; }
+      if(ErrorContext.fY(av)){ return ""; }
       System.IO.FileInfo fi = new System.IO.FileInfo(av);
       // Length throws for a missing file, and the error is not wrapped here.
       return "" + fi.Length;

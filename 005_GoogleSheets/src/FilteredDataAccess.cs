@@ -100,7 +100,7 @@ namespace GoogleSheets
                     TextBuilder builder = new TextBuilder();
                     // An empty related-table name gives a template with no WHERE clause, only the
                     // {4} suffix.
-                    if (Util.fY(key.R))
+                    if (ErrorContext.fY(key.R))
                     {
                         builder.bH("Select * From Dummy {4}");
                     }
@@ -108,7 +108,7 @@ namespace GoogleSheets
                     {
                         // A value from the connection properties comes before any fixed values in
                         // key.r.
-                        if (key.X != null && !Util.fY(this.w.GetConnectionProperty(key.X)))
+                        if (key.X != null && !ErrorContext.fY(this.w.GetConnectionProperty(key.X)))
                         {
                             string value = this.w.GetConnectionProperty(key.X);
                             // The single value is escaped before quoting; for example O'Brien
@@ -141,8 +141,8 @@ namespace GoogleSheets
                     string template = builder.ToString();
                     // The placeholders map as {0} alias, {1} key column U, {2} related table R,
                     // {3} related column t, and {4} the suffix N, where null becomes empty.
-                    string[] formatArgs = { alias, key.U, key.R, key.t, Util.YI(key.N, "") };
-                    string text = Util.KM(template, formatArgs);
+                    string[] formatArgs = { alias, key.U, key.R, key.t, ErrorContext.YI(key.N, "") };
+                    string text = ErrorContext.KM(template, formatArgs);
                     SqlParser sqlParser = SqlParser.Parse(text);
                     // Only the parsed WHERE criteria of the helper SELECT are added to the real
                     // statement; the Dummy table name is thrown away.
@@ -223,7 +223,7 @@ namespace GoogleSheets
         private bool MatchesFilterAlias(string alias, string columnName)
         {
             // A null column name is looked up as an empty string.
-            FilterEntry entry = this.U.m(Util.YI(columnName, "").ToLower());
+            FilterEntry entry = this.U.m(ErrorContext.YI(columnName, "").ToLower());
             bool result;
             if (entry == null)
             {
@@ -232,7 +232,7 @@ namespace GoogleSheets
             else
             {
                 // A filter column written without a table qualifier matches any alias.
-                result = entry.GetTable() == null || Util.YP(entry.GetTable().GetAlias(), alias);
+                result = entry.GetTable() == null || ErrorContext.YP(entry.GetTable().GetAlias(), alias);
             }
             return result;
         }

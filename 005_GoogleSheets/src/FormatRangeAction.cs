@@ -19,20 +19,20 @@ namespace GoogleSheets {
             this.olEContext = olEContext;
             Item ojDCxt = olEContext.lo();
 
-            Util.az(olEContext.lG(), ojDCxt, false);
+            ErrorContext.az(olEContext.lG(), ojDCxt, false);
 
             string sSpreadsheetid = olEContext.HY("spreadsheetid"); 
-            if (Util.fY(sSpreadsheetid)) {
+            if (ErrorContext.fY(sSpreadsheetid)) {
                 throw new ApiException("500", "[{0}] parameter is required to perform this operation.", "SpreadsheetId");
             }
             string sSheetid = olEContext.HY("Sheetid");
             // Zero is allowed here, although the message says greater than 0; only negative or
             // non-numeric ids are rejected.
-            if (!Util.fY(sSheetid) && (Util.YD(sSheetid, -1) < 0)) {
+            if (!ErrorContext.fY(sSheetid) && (ErrorContext.YD(sSheetid, -1) < 0)) {
                 throw new ApiException("500", "[{0}] parameter must be an integer greater than 0", "SheetId");
             }
             string sRange = olEContext.HY("Range");
-            if (Util.fY(sRange)) {
+            if (ErrorContext.fY(sRange)) {
                 throw new ApiException("500", "[{0}] parameter is required to perform this operation.", "Range");
             }
 
@@ -40,15 +40,15 @@ namespace GoogleSheets {
             // A1Range gives 1-based indexes; the API wants a 0-based start and an exclusive end,
             // so only the starts drop by one. For example, B2:C4 gives rows 1 to 4 and columns 1
             // to 3.
-            string sStartRow = Util.fP(bcR.GetStartRowIndex() - 1);
-            string sEndRow = Util.fP(bcR.GetEndRowIndex());
-            string sStartCol = Util.fP(bcR.GetStartColumnIndex() - 1);
-            string sEndCol = Util.fP(bcR.GetEndColumnIndex());
+            string sStartRow = ErrorContext.fP(bcR.GetStartRowIndex() - 1);
+            string sEndRow = ErrorContext.fP(bcR.GetEndRowIndex());
+            string sStartCol = ErrorContext.fP(bcR.GetStartColumnIndex() - 1);
+            string sEndCol = ErrorContext.fP(bcR.GetEndColumnIndex());
             string scolor = olEContext.HY("BackgroundColor");
             string backgroundBlue = "", backgroundGreen = "", backgroundRed = "";
             // The colour is "r,g,b" with each part from 0 to 255; fewer than three parts makes the
             // indexing throw.
-            if (!Util.fY(scolor)) {
+            if (!ErrorContext.fY(scolor)) {
                 backgroundRed = ToColorFraction(StringHelper.m(scolor, ",")[0]);
                 backgroundGreen =  ToColorFraction(StringHelper.m(scolor, ",")[1]);
                 backgroundBlue = ToColorFraction(StringHelper.m(scolor, ",")[2]);                
@@ -62,40 +62,40 @@ namespace GoogleSheets {
             json.h("/JSON/requests[0]/repeatCell/range/endRowIndex", sEndRow, CategoryCatalog<CategoryKind>.akf);
             json.h("/JSON/requests[0]/repeatCell/range/startColumnIndex", sStartCol, CategoryCatalog<CategoryKind>.akf);
             json.h("/JSON/requests[0]/repeatCell/range/endColumnIndex", sEndCol, CategoryCatalog<CategoryKind>.akf);
-            if (!Util.fY(scolor)) {
+            if (!ErrorContext.fY(scolor)) {
                 json.h("/JSON/requests[0]/repeatCell/cell/userEnteredFormat/backgroundColor/red", backgroundRed, CategoryCatalog<CategoryKind>.akf);
                 json.h("/JSON/requests[0]/repeatCell/cell/userEnteredFormat/backgroundColor/green", backgroundGreen, CategoryCatalog<CategoryKind>.akf);
                 json.h("/JSON/requests[0]/repeatCell/cell/userEnteredFormat/backgroundColor/blue", backgroundBlue, CategoryCatalog<CategoryKind>.akf);
             }
-            if (!Util.fY(sFontSize)) {
+            if (!ErrorContext.fY(sFontSize)) {
                 json.h("/JSON/requests[0]/repeatCell/cell/userEnteredFormat/textFormat/fontSize", sFontSize, CategoryCatalog<CategoryKind>.akf);
             }
-            if (!Util.fY(sFontFamily)) {
+            if (!ErrorContext.fY(sFontFamily)) {
                 json.h("/JSON/requests[0]/repeatCell/cell/userEnteredFormat/textFormat/fontFamily", sFontFamily, CategoryCatalog<CategoryKind>.G);
             }
-            if (!Util.fY(sBold)) {
+            if (!ErrorContext.fY(sBold)) {
                 json.h("/JSON/requests[0]/repeatCell/cell/userEnteredFormat/textFormat/bold", sBold, CategoryCatalog<CategoryKind>.y);
             }
             // The mask covers only the parts sent in this request, so other existing formatting is
             // kept; when none is sent, backgroundColor and textFormat are reset.
             string fields = "";
-            if (!Util.fY(scolor)) {
+            if (!ErrorContext.fY(scolor)) {
                 fields += "userEnteredFormat.backgroundColor,";
             }
-            if (!Util.fY(sFontSize)) {
+            if (!ErrorContext.fY(sFontSize)) {
                 fields += "userEnteredFormat.textFormat.fontSize,";
             }
-            if (!Util.fY(sFontFamily)) {
+            if (!ErrorContext.fY(sFontFamily)) {
                 fields += "userEnteredFormat.textFormat.fontFamily,";
             }
-            if (!Util.fY(sBold)) {
+            if (!ErrorContext.fY(sBold)) {
                 fields += "userEnteredFormat.textFormat.bold,";
             }
             fields = (fields.Length == 0) ? "userEnteredFormat(backgroundColor,textFormat)" : fields.TrimEnd(',');
 
             json.h("/JSON/requests[0]/repeatCell/fields", fields, CategoryCatalog<CategoryKind>.G);
 
-            string tempEl = Util.KM("https://sheets.googleapis.com/v4/spreadsheets/{0}:batchUpdate", sSpreadsheetid);
+            string tempEl = ErrorContext.KM("https://sheets.googleapis.com/v4/spreadsheets/{0}:batchUpdate", sSpreadsheetid);
             ojDCxt.YT("url", tempEl);
             ojDCxt.YT("requesttype", "POST");
             ojDCxt.YT("postdata", json.ToString());
@@ -117,7 +117,7 @@ namespace GoogleSheets {
         public string ToColorFraction(string rgbValue) {
             double newColor = double.Parse(rgbValue);
             double convertedValue = (newColor / 255);
-            string preStr = Util.fa(convertedValue);
+            string preStr = ErrorContext.fa(convertedValue);
             if (preStr.Contains(".")) {
                 // Takes the dot and up to two digits after it.
                 preStr = StringHelper.m(preStr, 0, Math.Min(preStr.Length, preStr.IndexOf(".") + 3));

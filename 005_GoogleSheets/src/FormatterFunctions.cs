@@ -19,7 +19,7 @@ using Microsoft.VisualBasic;
 namespace GoogleSheets{
 	class CurrentFileTime : BaseFormatter, IFunction {
 		public string GetCurrentFileTimeHelp(){
-			string description = "<mirorel:info title='[rss:attr | " + Util.GetFunctionName(this).ToLower() + "()]' desc='Returns the date and time for the current system file time.'><ns prefix='Date'           name=http://www.formatlib.example/formatters/date /><output desc='Current system file time expressed as a date and time.'/></mirorel:info>";
+			string description = "<mirorel:info title='[rss:attr | " + ErrorContext.GetFunctionName(this).ToLower() + "()]' desc='Returns the date and time for the current system file time.'><ns prefix='Date'           name=http://www.formatlib.example/formatters/date /><output desc='Current system file time expressed as a date and time.'/></mirorel:info>";
 			return description;
 		}
 
@@ -32,16 +32,16 @@ namespace GoogleSheets{
 
 	class IndexOf2 : ArgumentFormatter, IFunction {
 		public string GetIndexOfHelp(){
-			string description = "<mirorel:info title='[rss:attr | " + Util.GetFunctionName(this) + "(substring[, integer_startindex]) ]' desc='Returns the lowest zero-based index at which the substring is found in the attribute value.'><ns prefix=String         name=http://www.formatlib.example/formatters/string /><input name='substring' desc='The string to search for in the attribute value.' required='true' /><input name='startindex' desc='The optional index at which to start the search.' default='0' /><output desc='The index at which the substring is found.  If the substring is not found, -1 is returned.'/></mirorel:info>";
+			string description = "<mirorel:info title='[rss:attr | " + ErrorContext.GetFunctionName(this) + "(substring[, integer_startindex]) ]' desc='Returns the lowest zero-based index at which the substring is found in the attribute value.'><ns prefix=String         name=http://www.formatlib.example/formatters/string /><input name='substring' desc='The string to search for in the attribute value.' required='true' /><input name='startindex' desc='The optional index at which to start the search.' default='0' /><output desc='The index at which the substring is found.  If the substring is not found, -1 is returned.'/></mirorel:info>";
 			return description;
 		}
 
 		public override string Evaluate(string info, string[] args){
 			if(args.Length < 1) {
-				throw new ApiException(Util.GetFunctionName(this), "You must set at least one parameter.");
+				throw new ApiException(ErrorContext.GetFunctionName(this), "You must set at least one parameter.");
 			}
 			// A start index that is missing or fails to parse as an integer falls back to 0.
-			int res = args.Length > 1 ? Util.YD(args[1],0) : 0;
+			int res = args.Length > 1 ? ErrorContext.YD(args[1],0) : 0;
 
 			// Clamping into 0..Length-1 keeps IndexOf from throwing on a start past the end or a
 			// negative start. On an empty value the upper bound becomes -1 and the lower clamp
@@ -49,7 +49,7 @@ namespace GoogleSheets{
 			res = Math.Min(res, info.Length-1);
 			res = Math.Max(res, 0);
 
-			string endResult = Util.fP(info.IndexOf(args[0], res));
+			string endResult = ErrorContext.fP(info.IndexOf(args[0], res));
 			return endResult;
 		}
 	}
@@ -61,7 +61,7 @@ namespace GoogleSheets{
 	
 	class XPathFlatten : BaseFormatter, IFunction {
 		public string GetXPathFlattenHelp(){
-			string description = "<mirorel:info title='[rss:attr | " + Util.GetFunctionName(this) + "(xpath[, separator])]' desc='Uses the XPath to flatten an XML string. A comma is used to separate the outputs by default, but this can be changed by specifying the third parameter.'><input name='xpath' desc='The XPath used to select the nodes. The value of the nodes selected is output in a token-separated list.' required='true'/><input name='separator' desc='The optional token used to separate the items in the flattened response. Default is a comma (,).' default=','/><output desc='Result of adding the specified parameter value to the attribute value.'/></mirorel:info>";
+			string description = "<mirorel:info title='[rss:attr | " + ErrorContext.GetFunctionName(this) + "(xpath[, separator])]' desc='Uses the XPath to flatten an XML string. A comma is used to separate the outputs by default, but this can be changed by specifying the third parameter.'><input name='xpath' desc='The XPath used to select the nodes. The value of the nodes selected is output in a token-separated list.' required='true'/><input name='separator' desc='The optional token used to separate the items in the flattened response. Default is a comma (,).' default=','/><output desc='Result of adding the specified parameter value to the attribute value.'/></mirorel:info>";
 			return description;
 		}
 
@@ -71,7 +71,7 @@ namespace GoogleSheets{
 
 			// An empty value or a missing XPath skips parsing, so the result is an empty list
 			// joined with the delimiter.
-			if(!Util.fY(info) && args.Length > 0){
+			if(!ErrorContext.fY(info) && args.Length > 0){
 				if(args.Length > 1){
 					delimiter = args[1];
 				}
@@ -91,14 +91,14 @@ namespace GoogleSheets{
 				}catch(Exception e){
 					// Any load, XPath or selection failure is rethrown with the offending XPath
 					// attached, so a bad expression can be told apart from bad XML.
-					throw new ParameterMissingException(Util.ar(e) + " For xpath = " + args[0]);
+					throw new ParameterMissingException(ErrorContext.ar(e) + " For xpath = " + args[0]);
 				}
 			}
 			// The node texts are wrapped as one element of an outer list before joining. This is
-			// the shape Util.at is called with here.
+			// the shape ErrorContext.at is called with here.
 			ObjectList res2 = new ObjectList();
 			res2.Add(listOfValues);
-			string res3 = Util.at(res2, delimiter, false);
+			string res3 = ErrorContext.at(res2, delimiter, false);
 			string result = res3;
 	
 			return result;
@@ -107,14 +107,14 @@ namespace GoogleSheets{
 
 	class FloorValue : ArgumentFormatter, IFunction {
 		public string GetFloorValueHelp(){
-			string description = "<mirorel:info title='[rss:attr | " + Util.GetFunctionName(this) + "()]' desc='Returns the largest integer less than or equal to the numeric attribute value.'><ns prefix=Math             name=http://www.formatlib.example/formatters/math /><output desc='The largest integer greater than or equal to the specified attribute value.'/></mirorel:info>";
+			string description = "<mirorel:info title='[rss:attr | " + ErrorContext.GetFunctionName(this) + "()]' desc='Returns the largest integer less than or equal to the numeric attribute value.'><ns prefix=Math             name=http://www.formatlib.example/formatters/math /><output desc='The largest integer greater than or equal to the specified attribute value.'/></mirorel:info>";
 			return description;
 		}
 
 		public override string Evaluate(string info, string[] args){
 			// A non-numeric value parses as 0d and so floors to 0. Negative values round toward
 			// negative infinity, so -1.5 gives -2.
-			string val = Util.fa(Math.Floor(Util.YU(info, 0d)));
+			string val = ErrorContext.fa(Math.Floor(ErrorContext.YU(info, 0d)));
 			return val;
 		}
 	}
@@ -129,27 +129,27 @@ namespace GoogleSheets{
 			try{
 				// The attribute value is parsed as a file time, with NumberFormatter.R() as the
 				// fallback. Both parse and format failures come back as ApiException.
-				NumberFormatter fm = Util.Ye(info, NumberFormatter.R());
+				NumberFormatter fm = ErrorContext.Ye(info, NumberFormatter.R());
 				// When no format argument is given, null is passed, and the formatter's default
 				// format applies.
 				return fm.Mv((args != null && args.Length > 0) ? args[0] : null);
 			}catch(Exception e){
-				throw new ApiException(Util.GetFunctionName(this), Util.ar(e));
+				throw new ApiException(ErrorContext.GetFunctionName(this), ErrorContext.ar(e));
 			}
 		}
 	}
 
 	class AbsolutePath : ArgumentFormatter, IFunction {
 		public string GetAbsolutePathHelp(){
-			string description = "<mirorel:info title='[rss:attr | " + Util.GetFunctionName(this) + "()]' desc='Returns the absolute path for the specified path string.'><ns prefix='Path'           name='http://www.formatlib.example/formatters/path' /><output desc='The fully qualified location path.'/></mirorel:info>";
+			string description = "<mirorel:info title='[rss:attr | " + ErrorContext.GetFunctionName(this) + "()]' desc='Returns the absolute path for the specified path string.'><ns prefix='Path'           name='http://www.formatlib.example/formatters/path' /><output desc='The fully qualified location path.'/></mirorel:info>";
 			return description;
 		}
 
 		public override string Evaluate(string info, string[] args){
 			// An empty path returns an empty string rather than resolving to the current
 			// directory.
-			if(!Util.fY(info)) {
-				return Util.PD(new FilePath(info));
+			if(!ErrorContext.fY(info)) {
+				return ErrorContext.PD(new FilePath(info));
 			} else {
 				return "";
 			}
@@ -171,7 +171,7 @@ namespace GoogleSheets{
 				// propagate unchanged.
 				return System.IO.Directory.GetCurrentDirectory();
 			}catch(IOException ex){
-				throw new ApiException(Util.GetFunctionName(this), "Could not get current directory: " + Util.ar(ex));
+				throw new ApiException(ErrorContext.GetFunctionName(this), "Could not get current directory: " + ErrorContext.ar(ex));
 			}
 		}
 	}
@@ -185,10 +185,10 @@ namespace GoogleSheets{
 		public override string Evaluate(string info, string[] args){
 			string length;
 			// An empty value reports length 0.
-			if(Util.fY(info)) {
-				length = Util.fP(0);
+			if(ErrorContext.fY(info)) {
+				length = ErrorContext.fP(0);
 			} else {
-				length = Util.fP(info.Length);
+				length = ErrorContext.fP(info.Length);
 			}
 			return length;
 		}
@@ -196,17 +196,17 @@ namespace GoogleSheets{
 
 	class RootDirectory : ArgumentFormatter, IFunction {
 		public string GetRootDirectoryHelp(){
-			string description = "<mirorel:info title='[rss:attr | " + Util.GetFunctionName(this) + "()]' desc='Returns the root directory for the specified path string.'><ns prefix='Path'           name='http://www.formatlib.example/formatters/path' /><output desc='The root directory path.'/></mirorel:info>";
+			string description = "<mirorel:info title='[rss:attr | " + ErrorContext.GetFunctionName(this) + "()]' desc='Returns the root directory for the specified path string.'><ns prefix='Path'           name='http://www.formatlib.example/formatters/path' /><output desc='The root directory path.'/></mirorel:info>";
 			return description;
 		}
 
 		public override string Evaluate(string info, string[] args){
 			string root;
-			// An empty path returns an empty root rather than calling Util.Pw.
-			if(Util.fY(info)) {
+			// An empty path returns an empty root rather than calling ErrorContext.Pw.
+			if(ErrorContext.fY(info)) {
 				root = "";
 			} else {
-				root = Util.Pw(info);
+				root = ErrorContext.Pw(info);
 			}
 			return root;
 		}
@@ -303,7 +303,7 @@ namespace GoogleSheets{
 		
 	class IsGreater : ArgumentFormatter, IFunction {
 		public string GetIsGreaterHelp(){
-			string description = "<mirorel:info title='[rss:attr | " + Util.GetFunctionName(this) + "(value[, ifgreater][, ifnotgreater])]' desc='Returns true (or ifgreater) if the attribute value is greater than the parameter value, false (or ifnotgreater) otherwise.'><ns prefix=Math             name=http://www.formatlib.example/formatters/math /><input name='value' desc='The numeric value to compare with the attribute value.' required='true' /><input name='ifgreater'    desc='The optional value returned if the attribute value is greater than the parameter value.' default='true'  /><input name='ifnotgreater' desc='The optional value returned if the attribute value is not greater than the parameter value.' default='false' /><output desc='The string true/false or ifgreater/ifnotgreater as described.'/></mirorel:info>";
+			string description = "<mirorel:info title='[rss:attr | " + ErrorContext.GetFunctionName(this) + "(value[, ifgreater][, ifnotgreater])]' desc='Returns true (or ifgreater) if the attribute value is greater than the parameter value, false (or ifnotgreater) otherwise.'><ns prefix=Math             name=http://www.formatlib.example/formatters/math /><input name='value' desc='The numeric value to compare with the attribute value.' required='true' /><input name='ifgreater'    desc='The optional value returned if the attribute value is greater than the parameter value.' default='true'  /><input name='ifnotgreater' desc='The optional value returned if the attribute value is not greater than the parameter value.' default='false' /><output desc='The string true/false or ifgreater/ifnotgreater as described.'/></mirorel:info>";
 			return description;
 		}
 
@@ -311,12 +311,12 @@ namespace GoogleSheets{
 			// Only the comparison value is required. The true and false strings default to "true"
 			// and "false".
 			if(args.Length < 1){
-				throw new ApiException(Util.GetFunctionName(this), "You must set one parameter.");
+				throw new ApiException(ErrorContext.GetFunctionName(this), "You must set one parameter.");
 			}
-			double _this = Util.YU(info, 0d);
+			double _this = ErrorContext.YU(info, 0d);
 			// Values that fail to parse count as 0. So "abc" is not greater than "0", and "5" is
 			// greater than "abc".
-			double other = Util.YU(args[0], 0d);
+			double other = ErrorContext.YU(args[0], 0d);
 		
 			string trueVal = args != null && args.Length > 1 ? args[1] : "true";
 			string falseVal = args != null && args.Length > 2 ? args[2] : "false";
@@ -338,7 +338,7 @@ namespace GoogleSheets{
 			bool slashes = false;
 			if(args != null && args.Length > 0){
 				// An argument that does not convert to a boolean falls back to false.
-				slashes = Util.Ys(args[0], false);
+				slashes = ErrorContext.Ys(args[0], false);
 			}
 
 			string newBbq=System.Guid.NewGuid().ToString();
@@ -353,7 +353,7 @@ namespace GoogleSheets{
 
 	class MirorelScriptColorizer : ArgumentFormatter, IFunction {
 		public string GetMirorelScriptColorizerHelp(){
-			string description = "<mirorel:info title='[rss:attr | " + Util.GetFunctionName(this) + "()]' desc='Colorizes MIRORELScript for easier viewing.'><ns prefix=HTML             name=http://www.formatlib.example/formatters/html /><output desc='The colorized HTML string.' /></mirorel:info>";
+			string description = "<mirorel:info title='[rss:attr | " + ErrorContext.GetFunctionName(this) + "()]' desc='Colorizes MIRORELScript for easier viewing.'><ns prefix=HTML             name=http://www.formatlib.example/formatters/html /><output desc='The colorized HTML string.' /></mirorel:info>";
 			return description;
 		}
 
@@ -424,27 +424,27 @@ namespace GoogleSheets{
 
 	class KeywordHighlighter : ArgumentFormatter, IFunction {
 		public string GetKeywordHighlighterHelp(){
-			string description = "<mirorel:info title='[rss:attr | " + Util.GetFunctionName(this) + "(keyword)]' desc='Highlights occurrences of the specified keyword for easier viewing.'><ns prefix=HTML             name=http://www.formatlib.example/formatters/html /><input name='keyword' desc='The keyword to highlight.' required='true'/><output desc='The highlighted HTML string.' /></mirorel:info>";
+			string description = "<mirorel:info title='[rss:attr | " + ErrorContext.GetFunctionName(this) + "(keyword)]' desc='Highlights occurrences of the specified keyword for easier viewing.'><ns prefix=HTML             name=http://www.formatlib.example/formatters/html /><input name='keyword' desc='The keyword to highlight.' required='true'/><output desc='The highlighted HTML string.' /></mirorel:info>";
 			return description;
 		}
 
 		public override string Evaluate(string info, string[] args){
 			if(args.Length < 1){
-				throw new ApiException(Util.GetFunctionName(this), "You must set one parameter.");
+				throw new ApiException(ErrorContext.GetFunctionName(this), "You must set one parameter.");
 			}
 
 			String returnValue;
 			// An empty keyword returns the input unchanged. Without this check the pattern would
 			// be a bare \b\b, which matches at every word edge.
-			if(Util.fY(args[0])){
+			if(ErrorContext.fY(args[0])){
 				returnValue = info;
 			} else {
 				// The replacement always uses the keyword as the caller typed it, not the matched
 				// text. So a case-insensitive hit on "Cat" comes out as the argument's casing.
 				String addition = "<span style='background-color:#FFFF00'>" + args[0] + "</span>";
-				// The keyword passes through Util.aN before it goes into the pattern, and
+				// The keyword passes through ErrorContext.aN before it goes into the pattern, and
 				// it is wrapped in word boundaries. So "cat" does not match inside "concat".
-				String regexString = (@"\b" + Util.aN(args[0]) + @"\b");
+				String regexString = (@"\b" + ErrorContext.aN(args[0]) + @"\b");
 				returnValue = Regex.Replace(info, regexString, addition, RegexOptions.IgnoreCase);
 			}
 			return returnValue;
@@ -460,10 +460,10 @@ namespace GoogleSheets{
 		public override string Evaluate(string info, string[] args){
 			string devalue;
 			// An empty value returns an empty string without calling the decoder.
-			if(Util.fY(info)) {
+			if(ErrorContext.fY(info)) {
 				devalue = "";
 			} else {
-				devalue = Util.fo(info);
+				devalue = ErrorContext.fo(info);
 			}
 			return devalue;
 		}
@@ -478,14 +478,14 @@ namespace GoogleSheets{
 		public override string Evaluate(string info, string[] args){
 			string encval;
 			// An empty value short-circuits to an empty string before any encoding.
-			if(Util.fY(info)) {
+			if(ErrorContext.fY(info)) {
 				encval = "";
 			} else if(args != null && args.Length > 0){
 				// Only the exact word "true", in any casing, turns on space escaping. Every other
 				// value leaves it off.
-				encval = Util.KI(info, args[0].ToLower().Equals("true"));
+				encval = ErrorContext.KI(info, args[0].ToLower().Equals("true"));
 			} else {
-				encval = Util.KI(info, false);
+				encval = ErrorContext.KI(info, false);
 			}
 			return encval;
 		}
@@ -503,7 +503,7 @@ namespace GoogleSheets{
 			string trueVal = "true";
 			string falseVal = "false";
 			if(args.Length < 1){
-				throw new ApiException(Util.GetFunctionName(this), "You must set at least one parameter.");
+				throw new ApiException(ErrorContext.GetFunctionName(this), "You must set at least one parameter.");
 			}
 			if(args.Length > 1){
 				trueVal = args[1];
@@ -519,7 +519,7 @@ namespace GoogleSheets{
 
 	class IfBoolean : BaseFormatter, IFunction {
 		public string GetIfBooleanHelp(){
-			string description = "<mirorel:info title='[rss:attr | " + Util.GetFunctionName(this) + "([iftrue][, iffalse])]' desc='Checks the attribute value and returns true (or iftrue) if true and false (or iffalse) if false.'><ns prefix=String         name=http://www.formatlib.example/formatters/string /><input name='iftrue' desc='The optional value returned if the attribute value is true.' default= 'true' /><input name='iffalse' desc='The optional value returned if the attribute value is false.' default= 'false' /><output desc='The string true/false or iftrue/iffalse as described.'/></mirorel:info>";
+			string description = "<mirorel:info title='[rss:attr | " + ErrorContext.GetFunctionName(this) + "([iftrue][, iffalse])]' desc='Checks the attribute value and returns true (or iftrue) if true and false (or iffalse) if false.'><ns prefix=String         name=http://www.formatlib.example/formatters/string /><input name='iftrue' desc='The optional value returned if the attribute value is true.' default= 'true' /><input name='iffalse' desc='The optional value returned if the attribute value is false.' default= 'false' /><output desc='The string true/false or iftrue/iffalse as described.'/></mirorel:info>";
 			return description;
 		}
 
@@ -535,7 +535,7 @@ namespace GoogleSheets{
 			try {
 				// A value that does not convert falls back to false. An exception during
 				// conversion also yields the false value.
-				string converted = (Util.Ys(info, false) == true ? trueVal : falseVal);
+				string converted = (ErrorContext.Ys(info, false) == true ? trueVal : falseVal);
 				return converted;
 			} catch(Exception) {
 				return falseVal;
@@ -545,7 +545,7 @@ namespace GoogleSheets{
 
 	class Implode : IFunction {
 		public string GetImplodeHelp(){
-			string description = "<mirorel:info title='[rss:attr | " + Util.GetFunctionName(this) + "([separator])]' desc='Implodes multiple values to a string separated by a separator.'><ns prefix=String         name=http://www.formatlib.example/formatters/string /><input name='separator' desc='The optional separator.' default=' ' /><output desc='All the values of the attribute concatenated using the separator.'/>.'</mirorel:info>";
+			string description = "<mirorel:info title='[rss:attr | " + ErrorContext.GetFunctionName(this) + "([separator])]' desc='Implodes multiple values to a string separated by a separator.'><ns prefix=String         name=http://www.formatlib.example/formatters/string /><input name='separator' desc='The optional separator.' default=' ' /><output desc='All the values of the attribute concatenated using the separator.'/>.'</mirorel:info>";
 			return description;
 		}
 
@@ -554,7 +554,7 @@ namespace GoogleSheets{
 			string result = "";
 			// A null array is rejected, but an empty array joins to an empty string.
 			if(info == null){
-				throw new ApiException(Util.GetFunctionName(this), "The attribute must exist for it to be exploded.");
+				throw new ApiException(ErrorContext.GetFunctionName(this), "The attribute must exist for it to be exploded.");
 			}
 			if(args != null && args.Length > 0){
 				separator = args[0];
@@ -578,10 +578,10 @@ namespace GoogleSheets{
 
 		public override string Evaluate(string info, string[] args){
 			if(args.Length < 2){
-				throw new ApiException(Util.GetFunctionName(this), "Not enough arguments.");
+				throw new ApiException(ErrorContext.GetFunctionName(this), "Not enough arguments.");
 			}
 			// A non-numeric index parses as 0, which inserts at the front.
-			int i = Util.YD(args[0],0);
+			int i = ErrorContext.YD(args[0],0);
 			i = Math.Max(i, 0);
 			// The index is clamped to 0..Length, so a negative index prepends and an index past
 			// the end appends. For example, index 99 on "abc" with "X" gives "abcX".
@@ -594,7 +594,7 @@ namespace GoogleSheets{
 
 	class IfAlpha : ArgumentFormatter, IFunction {
 		public string GetIfAlphaHelp(){
-			string description = "<mirorel:info title='[rss:attr | " + Util.GetFunctionName(this) + "([ifalpha][, ifnotalpha])]' desc='Returns true (or ifalpha) if all characters in the attribute value are alphabetic and there is at least one character, false (or ifnotalpha) otherwise.'><ns prefix=String         name=http://www.formatlib.example/formatters/string /><input name='ifalpha' desc='The optional value returned if the attribute value is alphabetic.' default= 'true' /><input name='ifnotalpha' desc='The optional value returned if the attribute value is not alphabetic.' default= 'false' /><output desc='The string true/false or ifalpha/ifnotalpha as described.'/></mirorel:info>";
+			string description = "<mirorel:info title='[rss:attr | " + ErrorContext.GetFunctionName(this) + "([ifalpha][, ifnotalpha])]' desc='Returns true (or ifalpha) if all characters in the attribute value are alphabetic and there is at least one character, false (or ifnotalpha) otherwise.'><ns prefix=String         name=http://www.formatlib.example/formatters/string /><input name='ifalpha' desc='The optional value returned if the attribute value is alphabetic.' default= 'true' /><input name='ifnotalpha' desc='The optional value returned if the attribute value is not alphabetic.' default= 'false' /><output desc='The string true/false or ifalpha/ifnotalpha as described.'/></mirorel:info>";
 			return description;
 		}
 
@@ -602,7 +602,7 @@ namespace GoogleSheets{
 			string trueVal = args != null && args.Length > 0 ? args[0] : "true";
 			string falseVal = args != null && args.Length > 1 ? args[1] : "false";
 			// An empty value is not alphabetic; at least one character is required.
-			if(Util.fY(info)) {
+			if(ErrorContext.fY(info)) {
 				return falseVal;
 			}
 			for(int i = 0; i < info.Length; ++i) {
@@ -620,14 +620,14 @@ namespace GoogleSheets{
 	
 	class IfAlphaNumeric : ArgumentFormatter, IFunction {
 		public string GetIfAlphaNumericHelp(){
-			string description = "<mirorel:info title='[rss:attr | " + Util.GetFunctionName(this) + "([ifalphanum][, ifnotalphanum]) ]' desc='Returns true (or ifalphanum) if all characters in the attribute value are alphanumeric and there is at least one character, false (or ifnotalphanum) otherwise.'><ns prefix=String         name=http://www.formatlib.example/formatters/string /><input name='ifalphanum' desc='The optional value returned if the attribute value contains only alphabetic or numeric characters.' default= 'true' /><input name='ifnotalphanum' desc='The optional value returned if the attribute value contains nonalphabetic or nonnumeric characters.' default= 'false' /><output desc='The string true/false or ifalphanum/ifnotalphanum as described.'/></mirorel:info>";
+			string description = "<mirorel:info title='[rss:attr | " + ErrorContext.GetFunctionName(this) + "([ifalphanum][, ifnotalphanum]) ]' desc='Returns true (or ifalphanum) if all characters in the attribute value are alphanumeric and there is at least one character, false (or ifnotalphanum) otherwise.'><ns prefix=String         name=http://www.formatlib.example/formatters/string /><input name='ifalphanum' desc='The optional value returned if the attribute value contains only alphabetic or numeric characters.' default= 'true' /><input name='ifnotalphanum' desc='The optional value returned if the attribute value contains nonalphabetic or nonnumeric characters.' default= 'false' /><output desc='The string true/false or ifalphanum/ifnotalphanum as described.'/></mirorel:info>";
 			return description;
 		}
 
 		public override string Evaluate(string info, string[] args){
 			string trueVal = args != null && args.Length > 0 ? args[0] : "true";
 			string falseVal = args != null && args.Length > 1 ? args[1] : "false";
-			if(Util.fY(info)) {
+			if(ErrorContext.fY(info)) {
 				return falseVal;
 			}
 			for(int i = 0; i < info.Length; ++i) {
@@ -652,13 +652,13 @@ namespace GoogleSheets{
 
 		public override string Evaluate(string info, string[] args){
 			if(args.Length < 2){
-				throw new ApiException(Util.GetFunctionName(this), "You must set two parameters.");
+				throw new ApiException(ErrorContext.GetFunctionName(this), "You must set two parameters.");
 			}
 			// Any operand that fails to parse becomes 0, so a non-numeric value lies between -1
 			// and 1.
-			double cur = Util.YU(info,0d);
-			double low = Util.YU(args[0],0d);
-			double high = Util.YU(args[1],0d);
+			double cur = ErrorContext.YU(info,0d);
+			double low = ErrorContext.YU(args[0],0d);
+			double high = ErrorContext.YU(args[1],0d);
 			string trueVal = null, falseVal = null;
 			trueVal = (args != null && args.Length > 2 ? args[2] : "true");
 			falseVal = (args != null && args.Length > 3 ? args[3] : "false");
@@ -672,13 +672,13 @@ namespace GoogleSheets{
 
 	class IsChildPath : ArgumentFormatter, IFunction {
 		public string GetIsChildPathHelp(){
-			string description = "<mirorel:info title='[rss:attr | " + Util.GetFunctionName(this) + "(path[, ifchild][, ifnotchild])]' desc='Returns true (or ifchild) if the parameter value is a child of the path represented by the attribute value, false (or ifnotchild) otherwise.'><ns prefix='Path'           name='http://www.formatlib.example/formatters/path' /><input name='path' desc='The path to compare with the path represented by the attribute value.' required='true' /><input name='ifchild'    desc='The optional value returned if the parameter value is a child of the path represented by the attribute value.' default='true'  /><input name='ifnotchild' desc='The optional value returned if the parameter value is not a child of the path represented by the attribute value.' default='false' /><output desc='The string true/false or ifchild/ifnotchild as described.'/></mirorel:info>";
+			string description = "<mirorel:info title='[rss:attr | " + ErrorContext.GetFunctionName(this) + "(path[, ifchild][, ifnotchild])]' desc='Returns true (or ifchild) if the parameter value is a child of the path represented by the attribute value, false (or ifnotchild) otherwise.'><ns prefix='Path'           name='http://www.formatlib.example/formatters/path' /><input name='path' desc='The path to compare with the path represented by the attribute value.' required='true' /><input name='ifchild'    desc='The optional value returned if the parameter value is a child of the path represented by the attribute value.' default='true'  /><input name='ifnotchild' desc='The optional value returned if the parameter value is not a child of the path represented by the attribute value.' default='false' /><output desc='The string true/false or ifchild/ifnotchild as described.'/></mirorel:info>";
 			return description;
 		}
 
 		public override string Evaluate(string info, string[] args){
 			if(args.Length < 1){
-				throw new ApiException(Util.GetFunctionName(this), "You must set one parameter.");
+				throw new ApiException(ErrorContext.GetFunctionName(this), "You must set one parameter.");
 			}
 
 			FilePath cur = new FilePath(info);
@@ -703,7 +703,7 @@ namespace GoogleSheets{
 
 	class IfDigits : ArgumentFormatter, IFunction {
 		public string GetIfDigitsHelp(){
-			string description = "<mirorel:info title='[rss:attr | " + Util.GetFunctionName(this) + "([ifnum][, ifnotnum])]' desc='Returns true (or ifnum) if all characters in the attribute value are digits and there is at least one character, false (or ifnotnum) otherwise.'><ns prefix=String         name=http://www.formatlib.example/formatters/string /><input name='ifnum' desc='The optional value returned if the attribute value is numeric.' default= 'true' /><input name='ifnotnum' desc='The optional value returned if the attribute value is not numeric.' default= 'false' /><output desc='The string true/false or ifnum/ifnotnum as described.'/></mirorel:info>";
+			string description = "<mirorel:info title='[rss:attr | " + ErrorContext.GetFunctionName(this) + "([ifnum][, ifnotnum])]' desc='Returns true (or ifnum) if all characters in the attribute value are digits and there is at least one character, false (or ifnotnum) otherwise.'><ns prefix=String         name=http://www.formatlib.example/formatters/string /><input name='ifnum' desc='The optional value returned if the attribute value is numeric.' default= 'true' /><input name='ifnotnum' desc='The optional value returned if the attribute value is not numeric.' default= 'false' /><output desc='The string true/false or ifnum/ifnotnum as described.'/></mirorel:info>";
 			return description;
 		}
 
@@ -711,7 +711,7 @@ namespace GoogleSheets{
 			string trueVal = args != null && args.Length > 0 ? args[0] : "true";
 			string falseVal = args != null && args.Length > 1 ? args[1] : "false";
 			// An empty value is treated as not numeric.
-			if(Util.fY(info)) {
+			if(ErrorContext.fY(info)) {
 				return falseVal;
 			}
 			for(int i = 0; i < info.Length; ++i) {

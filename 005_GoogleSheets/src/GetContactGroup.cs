@@ -11,8 +11,8 @@ namespace GoogleSheets
 
     public   void Execute(IRequestContext context)
     {
-      if(Util.s())
-        Util.OU(context,null);
+      if(ErrorContext.s())
+        ErrorContext.OU(context,null);
 
       // parse input
       agt=context;
@@ -23,7 +23,7 @@ namespace GoogleSheets
       response=SendRequestWithVersion(GoogleServiceBase.GetAction,null,authToken,selfLink,"3.0");
       // An empty response means the link matched nothing, and is raised as an error instead of
       // parsing an empty feed.
-      if(Util.fY(response))
+      if(ErrorContext.fY(response))
         throw ApiErrorFactory.Create("ContactGroupGetException","No results were returned.");
 
       Reader=new FeedCacheSettings();

@@ -16,7 +16,7 @@ namespace GoogleSheets
             int index;
             bool flag;
 
-            flag = !Util.s();
+            flag = !ErrorContext.s();
             if (!flag)
             {
                 throw new ParameterMissingException("Oops! This operation doesn't work in GAE platform.");

@@ -23,9 +23,9 @@ namespace GoogleSheets
             
             bool flag;
 
-            flag = !Util.s();
+            flag = !ErrorContext.s();
             if (!flag) {
-              Util.OU(context, null);
+              ErrorContext.OU(context, null);
             }
             
             this.agt = context;
@@ -34,7 +34,7 @@ namespace GoogleSheets
             taskListId = context.HY("tasklistid");
             taskId = context.HY("taskid");
             // Both ids are required, and are placed in the URL path unescaped.
-            flag = !Util.fY(taskListId) && !Util.fY(taskId);
+            flag = !ErrorContext.fY(taskListId) && !ErrorContext.fY(taskId);
             if (!flag)
             {
                 throw new ParameterMissingException("The 'tasklistid' and 'taskid' parameter must be specified.");
@@ -47,7 +47,7 @@ namespace GoogleSheets
             }
             catch (ApiException ex)
             {
-              flag = Util.fY(response);
+              flag = ErrorContext.fY(response);
               if (!flag)
               {
                 throw new ParameterMissingException(response);

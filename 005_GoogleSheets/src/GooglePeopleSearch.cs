@@ -9,36 +9,36 @@ namespace GoogleSheets
 	{
 		public void Execute(IRequestContext context)
 		{
-			bool flag = !Util.s();
+			bool flag = !ErrorContext.s();
 			if (!flag)
 			{
-				Util.OU(context, null);
+				ErrorContext.OU(context, null);
 			}
 			agt = context;
 			// The query parameter is always appended first, so every later parameter can be joined
 			// with "&".
 			string url = GooglePlusServiceBase.p + "people/";
 			string query = context.HY("query");
-			url = url + "?query=" + Util.fV(query);
+			url = url + "?query=" + ErrorContext.fV(query);
 			string language = context.HY("language");
 			// Optional parameters are appended only when the input is non-empty, so the service
 			// applies its own defaults otherwise.
-			flag = Util.fY(language);
+			flag = ErrorContext.fY(language);
 			if (!flag)
 			{
-				url = url + "&language=" + Util.fV(language);
+				url = url + "&language=" + ErrorContext.fV(language);
 			}
 			string maxResults = context.HY("maxresults");
-			flag = Util.fY(maxResults);
+			flag = ErrorContext.fY(maxResults);
 			if (!flag)
 			{
-				url = url + "&maxResults=" + Util.fV(maxResults);
+				url = url + "&maxResults=" + ErrorContext.fV(maxResults);
 			}
 			string pageToken = context.HY("pagetoken");
-			flag = Util.fY(pageToken);
+			flag = ErrorContext.fY(pageToken);
 			if (!flag)
 			{
-				url = url + "&pageToken=" + Util.fV(pageToken);
+				url = url + "&pageToken=" + ErrorContext.fV(pageToken);
 			}
 			string response = this.SendRequest(GoogleServiceBase.GetAction, null, null, url);
 			this.h = new JsonReader();

@@ -18,8 +18,8 @@ namespace GoogleSheets
       {
         // This check runs before any input is read, so it also covers commands that fail on a
         // missing input.
-        if (!Util.s())
-           Util.OU(p, null);
+        if (!ErrorContext.s())
+           ErrorContext.OU(p, null);
 
         // Stored before the request is sent, so the shared request code works against this call's
         // inputs.
@@ -32,29 +32,29 @@ namespace GoogleSheets
 				string serchquery = p.HY("query");
                 // The query goes in even when it is empty, so the "?" is always present and every
                 // later part can safely begin with "&".
-                Gh += "?query=" + Util.fV(serchquery);
+                Gh += "?query=" + ErrorContext.fV(serchquery);
 
 				// Restrict results to a specified language. Use any ISO 2-letter language code
 				string language = p.HY("language");
-                if (!Util.fY(language))
-					Gh += "&language=" + Util.fV(language);
+                if (!ErrorContext.fY(language))
+					Gh += "&language=" + ErrorContext.fV(language);
 				
                 // The maximum number of activities to include in the response
 				string maxresults = p.HY("maxresults");
-                if (!Util.fY(maxresults))
-					Gh += "&maxResults=" + Util.fV(maxresults);
+                if (!ErrorContext.fY(maxresults))
+					Gh += "&maxResults=" + ErrorContext.fV(maxresults);
 				
                 // Specifies how to order search results (recent or best)
 				string orderby = p.HY("orderby");
                 // Lower-cased because the description offers "recent" and "best" in lower case, so
                 // "Recent" is accepted as well.
-                if (!Util.fY(orderby))
-					Gh += "&orderBy=" + Util.fV(orderby.ToLower());
+                if (!ErrorContext.fY(orderby))
+					Gh += "&orderBy=" + ErrorContext.fV(orderby.ToLower());
 				
                 // Token for specifying the next page in the list
 				string ytoken = p.HY("pagetoken");
-                if (!Util.fY(ytoken))
-					Gh += "&pageToken=" + Util.fV(ytoken);
+                if (!ErrorContext.fY(ytoken))
+					Gh += "&pageToken=" + ErrorContext.fV(ytoken);
 
 				// This call is not wrapped in a try block, so a failed request propagates straight
 				// to the caller, unlike the two commands below.
@@ -320,8 +320,8 @@ namespace GoogleSheets
       /// </summary>
       public void Execute(IRequestContext p)
       {
-        if (!Util.s())
-           Util.OU(p, null);
+        if (!ErrorContext.s())
+           ErrorContext.OU(p, null);
 
         agt = p;
 				// The activity id becomes part of the path itself, so an empty id is refused
@@ -330,28 +330,28 @@ namespace GoogleSheets
 
 				// retrieve the Id of the activity to get comments for
 				string activityId = p.HY("activityid");
-                if (Util.fY(activityId))
+                if (ErrorContext.fY(activityId))
 					throw ApiErrorFactory.Create("PlusCommentListException", "The ActivityId parameter must be specified.", new object[0]);
 
 				// "alt=json" starts the query string, so every optional part after it begins with
 				// "&".
-				Gh += Util.fV(activityId) + "/comments?alt=json";
+				Gh += ErrorContext.fV(activityId) + "/comments?alt=json";
 				
                 // The maximum number of comments to include in the response
 				string maxresults = p.HY("maxresults");
-                if (!Util.fY(maxresults))
-					Gh += "&maxResults=" + Util.fV(maxresults);
+                if (!ErrorContext.fY(maxresults))
+					Gh += "&maxResults=" + ErrorContext.fV(maxresults);
 				
                 // Specifies the order of the comments (ascending or descending)
 				string sortorder = p.HY("sortorder");
                 // Lower-cased to match the listed values "ascending" and "descending".
-                if (!Util.fY(sortorder))
-					Gh += "&sortOrder=" + Util.fV(sortorder.ToLower());
+                if (!ErrorContext.fY(sortorder))
+					Gh += "&sortOrder=" + ErrorContext.fV(sortorder.ToLower());
 
 				// Token for specifying the next page in the list
 				string ytoken = p.HY("pagetoken");
-                if (!Util.fY(ytoken))
-					Gh += "&pageToken=" + Util.fV(ytoken);
+                if (!ErrorContext.fY(ytoken))
+					Gh += "&pageToken=" + ErrorContext.fV(ytoken);
 
 				// Starts out empty so that it is definitely assigned for the compiler when the
 				// request throws.
@@ -364,7 +364,7 @@ namespace GoogleSheets
 				}
 				catch (ApiException e)
 				{
-                  if (!Util.fY(output))
+                  if (!ErrorContext.fY(output))
                     throw new ParameterMissingException(output);
 
 					// otherwise throw another exception
@@ -511,8 +511,8 @@ namespace GoogleSheets
       /// </summary>
       public void Execute(IRequestContext p)
       {
-        if (!Util.s())
-           Util.OU(p, null);
+        if (!ErrorContext.s())
+           ErrorContext.OU(p, null);
 
         agt = p;
         //start the query by getting all the profile information for the specified user
@@ -522,15 +522,15 @@ namespace GoogleSheets
 				string userId = p.HY("userid");
                 // The id forms the last part of the path, so an empty id is refused before any
                 // request is made.
-                if (Util.fY(userId))
+                if (ErrorContext.fY(userId))
 					throw ApiErrorFactory.Create("PlusPeopleGetException", "The UserId parameter must be specified.", new object[0]);
 
-                Gh += Util.fV(userId);
+                Gh += ErrorContext.fV(userId);
 				
 				string authToken = p.HY("authtoken");
                 // Only the exact lower-case value "me" triggers this check. Any other id can be
                 // sent without a token.
-                if (userId.Equals("me") && Util.fY(authToken))
+                if (userId.Equals("me") && ErrorContext.fY(authToken))
 					throw ApiErrorFactory.Create("PlusPeopleGetException", "The OAuth authtoken must be specified if the user Id is 'me'.", new object[0]);
 
 				string output = "";
@@ -543,7 +543,7 @@ namespace GoogleSheets
 				}
 				catch (ApiException e)
 				{
-                  if (!Util.fY(output))
+                  if (!ErrorContext.fY(output))
                     throw new ParameterMissingException(output);
 
 					// otherwise throw another exception

@@ -42,14 +42,14 @@ return worksheetUrl;
 
 protected internal string FindWorksheetEntry(IRequestContext context,string authToken,bool returnId){
 
-string feedUrl = Util.YI(context.HY("feedlink"),"");
+string feedUrl = ErrorContext.YI(context.HY("feedlink"),"");
 string id = context.HY("id");
 // A blank feedlink falls back to the spreadsheet id, then to a lookup by spreadsheet name; if that
 // also finds nothing, the empty result goes back so the caller can raise its own "not found" error.
 // Only DeleteWorksheet (returnId) takes id as a spreadsheet id; for the row operations it names a
 // worksheet.
-if ( returnId && Util.fY(feedUrl) && !Util.fY(id)) feedUrl = FeedsBaseUrl + "worksheets/" + StringHelper.SubstringFrom(id, id.LastIndexOf("/") + 1) + "/private/full";
-if ( Util.fY(feedUrl)) { feedUrl = FindContentSource(context,authToken); if ( Util.fY(feedUrl)) { return feedUrl;}}
+if ( returnId && ErrorContext.fY(feedUrl) && !ErrorContext.fY(id)) feedUrl = FeedsBaseUrl + "worksheets/" + StringHelper.SubstringFrom(id, id.LastIndexOf("/") + 1) + "/private/full";
+if ( ErrorContext.fY(feedUrl)) { feedUrl = FindContentSource(context,authToken); if ( ErrorContext.fY(feedUrl)) { return feedUrl;}}
 
 string response = this.SendRequestWithVersion(GetAction, null, authToken, feedUrl, "3.0");
 string result = "";
@@ -74,8 +74,8 @@ return result;
 /// </summary>
 protected internal string LoadWorksheetInfo(IRequestContext context,string authToken){
 
-string feedUrl = Util.YI(context.HY("feedlink"),"");
-if ( Util.fY(feedUrl)) { feedUrl = FindContentSource(context,authToken); if ( Util.fY(feedUrl)) { return feedUrl;}}
+string feedUrl = ErrorContext.YI(context.HY("feedlink"),"");
+if ( ErrorContext.fY(feedUrl)) { feedUrl = FindContentSource(context,authToken); if ( ErrorContext.fY(feedUrl)) { return feedUrl;}}
 
 string response= this.SendRequestWithVersion(GetAction, null, authToken, feedUrl, "3.0");
 string cellsFeed = "";
@@ -100,7 +100,7 @@ protected internal string GetRowEditLink(IRequestContext context,string authToke
 string id = context.HY("id");
 string listUrl = "";
 
-if ( Util.fY(id)) { listUrl = GetAuthToken(context,authToken);}
+if ( ErrorContext.fY(id)) { listUrl = GetAuthToken(context,authToken);}
 else { listUrl = id.Replace("/worksheets/", "/list/") + "/private/full"; }
 
 string editLink = "";
@@ -129,9 +129,9 @@ builder.bH("<entry  xmlns='"+AtomNamespace+"' xmlns:gsx='"+ExtendedNamespace+"'>
 KeyEnumerator keys = values.F();
 while ( keys.HS() ){
 	string key = (string)keys.HQ();
-	// Util.fD is applied to both the element name and the value before they go into the
+	// ErrorContext.fD is applied to both the element name and the value before they go into the
 	// XML.
-	builder.bH("<gsx:"+ Util.fD(key)+">"+Util.fD(values.O(key).ToString())+"</gsx:"+Util.fD(key)+">");
+	builder.bH("<gsx:"+ ErrorContext.fD(key)+">"+ErrorContext.fD(values.O(key).ToString())+"</gsx:"+ErrorContext.fD(key)+">");
 	}
 builder.bH("</entry>");
 
@@ -148,12 +148,12 @@ builder.bH("<?xml version='1.0' encoding='UTF-8'?>");
 builder.bH("<entry  xmlns='"+AtomNamespace+"' xmlns:gs='"+SpreadsheetsNamespace+"'>\n");
 
 builder.bH("<id>");
-builder.bH(Util.fD(cellUrl));
+builder.bH(ErrorContext.fD(cellUrl));
 builder.bH("</id>\n");
 
-builder.bH("<link rel=\"edit\" type=\"application/atom+xml\" href=\"" + Util.fD(cellUrl)+ "\"/>\n");
+builder.bH("<link rel=\"edit\" type=\"application/atom+xml\" href=\"" + ErrorContext.fD(cellUrl)+ "\"/>\n");
 
-builder.bH("<gs:cell row='" + Util.fD(row) + "' col='" + Util.fD(column) + "' inputValue='"+ Util.fD(inputValue) + "'/>\n");
+builder.bH("<gs:cell row='" + ErrorContext.fD(row) + "' col='" + ErrorContext.fD(column) + "' inputValue='"+ ErrorContext.fD(inputValue) + "'/>\n");
 builder.bH("</entry>\n");
 
 
@@ -168,7 +168,7 @@ TextBuilder builder = new TextBuilder();
 builder.bH("<?xml version='1.0' encoding='UTF-8'?>");
 builder.bH("<feed xmlns='"+AtomNamespace + "' xmlns:batch='"+BatchNamespace + "' xmlns:gs='"+SpreadsheetsNamespace + "'>");
 builder.bH("<id>");
-builder.bH(Util.fD(feedUrl));
+builder.bH(ErrorContext.fD(feedUrl));
 
 
 
@@ -189,14 +189,14 @@ for(int index=0; index<cells.R();index++){
 	builder.bH("<batch:id>Row"+row + " Column" + column + "</batch:id>");
 	builder.bH("<batch:operation type=\"update\"/>");
 	builder.bH("<id>");
-	builder.bH(Util.fD(cellUrl));
+	builder.bH(ErrorContext.fD(cellUrl));
 	builder.bH("</id>");
 	builder.bH("<link rel=\"edit\" type=\"application/atom+xml\" href=\"");
-	builder.bH(Util.fD(cellUrl));
+	builder.bH(ErrorContext.fD(cellUrl));
 	builder.bH("\"/>");
 	// Unlike the cell URL and value, row and col are written here without passing through
-	// Util.fD.
-	builder.bH("<gs:cell row='" + row + "' col='" +  column + "' inputValue='"+ Util.fD(value) + "'/>\n");
+	// ErrorContext.fD.
+	builder.bH("<gs:cell row='" + row + "' col='" +  column + "' inputValue='"+ ErrorContext.fD(value) + "'/>\n");
 	builder.bH("</entry>");
 }
 builder.bH("</feed>");
@@ -210,11 +210,11 @@ public string BuildWorksheetXml(string title,string rowCount,string columnCount)
 TextBuilder builder = new TextBuilder();
 builder.bH("<entry xmlns=\"http://www.w3.org/2005/Atom\" xmlns:gs=\"http://schemas.google.com/spreadsheets/2006\">");
 // The title element is left out when the title is blank.
-if( ! Util.fY(title))
-	builder.bH("<title>" + Util.fD(title) + "</title>");
+if( ! ErrorContext.fY(title))
+	builder.bH("<title>" + ErrorContext.fD(title) + "</title>");
 
-builder.bH("<gs:rowCount>" + Util.fD(rowCount) + "</gs:rowCount>");
-builder.bH("<gs:colCount>" + Util.fD(columnCount) + "</gs:colCount>");
+builder.bH("<gs:rowCount>" + ErrorContext.fD(rowCount) + "</gs:rowCount>");
+builder.bH("<gs:colCount>" + ErrorContext.fD(columnCount) + "</gs:colCount>");
 builder.bH("</entry>");
 string xml = builder.ToString();
 return xml;

@@ -27,12 +27,12 @@ namespace GoogleSheets
 
 		public override void Initialize(IRequestContext a)
 		{
-			headerEnabled = Util.Ys(a.HY("header"), false);
-			this.pushDummy = Util.Ys(a.HY("transform:pushdummy"), false);
+			headerEnabled = ErrorContext.Ys(a.HY("header"), false);
+			this.pushDummy = ErrorContext.Ys(a.HY("transform:pushdummy"), false);
 			columnMap = new ObjectMap();
 			nameCounts = new ObjectMap();
 			hasIndexedColumns = false;
-			this.respectCase = Util.Ys(a.HY("transform:respectcase"), false);
+			this.respectCase = ErrorContext.Ys(a.HY("transform:respectcase"), false);
 		}
 
 		public override void ProcessRow(Item a)
@@ -55,7 +55,7 @@ namespace GoogleSheets
                     {
                         // String cells are normalized before the empty check, so a cell that
                         // normalizes to "" is given a dummy name.
-                        column = Util.aV(Util.ai((string)column));
+                        column = ErrorContext.aV(ErrorContext.ai((string)column));
                     }
 
                     if (column == null || (column is string && ((string)column).Length == 0))

@@ -79,7 +79,7 @@ namespace GoogleSheets {
 										modifier.Modify(copy);
 										queries.Add(new SQLQuery(copy,1));
 									} catch(Exception ex) {
-										throw new ApiException("",Util.ar(ex));
+										throw new ApiException("",ErrorContext.ar(ex));
 									}
 								}
 							} finally {
@@ -106,7 +106,7 @@ namespace GoogleSheets {
 			try {
 				modifier.Modify(parser);
 			} catch(Exception ex) {
-				throw new ApiException("",Util.ar(ex));
+				throw new ApiException("",ErrorContext.ar(ex));
 			}
 		}
 	}

@@ -31,7 +31,7 @@ namespace GoogleSheets {
 				Item[] rows;
 				try {
 					// An empty source table name gives null rows rather than a lookup.
-					rows=Util.fY(tableName)?null:rowSource.p(tableName);
+					rows=ErrorContext.fY(tableName)?null:rowSource.p(tableName);
 				} catch(Exception ex) {
 					throw new ParameterMissingException(ChecksumException.h(ex));
 				}

@@ -12,8 +12,8 @@ namespace GoogleSheets
       /// </summary>
       public void Execute(IRequestContext context)
       {
-         if (Util.s())
-            Util.OU(context, null);
+         if (ErrorContext.s())
+            ErrorContext.OU(context, null);
          
          agt = context;
          
@@ -22,7 +22,7 @@ namespace GoogleSheets
          String title = context.HY("title");
 
          // Input validation.
-         if (Util.fY(title))
+         if (ErrorContext.fY(title))
             throw new ParameterMissingException("The 'title' parameter must be specified.");
          
          // The body holds only the title. The id, updated time and other fields shown in Describe
@@ -39,7 +39,7 @@ namespace GoogleSheets
             response = SendRequestWithBody(GoogleServiceBase.InsertAction, json, authToken, url, null, null, TasksApiBase.JsonMediaType);
          }
          catch (ApiException ex) {
-            if (!Util.fY(response)) {
+            if (!ErrorContext.fY(response)) {
                throw new ParameterMissingException(response);
             }
 

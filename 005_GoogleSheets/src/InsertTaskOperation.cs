@@ -34,17 +34,17 @@ namespace GoogleSheets
 
             bool flag;
 
-            flag = !Util.s();
+            flag = !ErrorContext.s();
             if (!flag)
             {
-                Util.OU(context, null);
+                ErrorContext.OU(context, null);
             }
             
             this.agt = context;
             authToken = this.GetAuthToken(context, TasksApiBase.ServiceId);
             url = TasksApiBase.TasksBaseUrl + "lists/";
             taskListId = context.HY("tasklistid");
-            flag = !Util.fY(taskListId);
+            flag = !ErrorContext.fY(taskListId);
             if (!flag)
             {
                 throw new ParameterMissingException("The 'tasklistid' parameter must be specified.");
@@ -56,13 +56,13 @@ namespace GoogleSheets
             parent = context.HY("parent");
             previous = context.HY("previous");
             
-            flag = Util.fY(parent);
+            flag = ErrorContext.fY(parent);
             if (!flag)
             {
                 url = url + "?parent=" + parent;
             }
 
-            flag = Util.fY(previous);
+            flag = ErrorContext.fY(previous);
             if (!flag)
             {
                 // The "?" test lets previous follow parent with "&", or start the query when no
@@ -71,7 +71,7 @@ namespace GoogleSheets
             }
             
             title = context.HY("title");
-            flag = !Util.fY(title);
+            flag = !ErrorContext.fY(title);
             if (!flag)
             {
                 throw new ParameterMissingException("The 'title' parameter must be specified.");
@@ -83,14 +83,14 @@ namespace GoogleSheets
             task.p((object)"title", (object)title);
 
             notes = context.HY("notes");
-            flag = Util.fY(notes);
+            flag = ErrorContext.fY(notes);
             if (!flag)
             {
                 task.p((object)"notes", (object)notes);
             }
 
             due = context.HY("due");
-            flag = Util.fY(due);
+            flag = ErrorContext.fY(due);
             if (!flag)
             {
                 task.p((object)"due", (object)due);
@@ -106,7 +106,7 @@ namespace GoogleSheets
             }
             catch (ApiException ex)
             {
-              flag = Util.fY(response);
+              flag = ErrorContext.fY(response);
               if (!flag)
               {
                 throw new ParameterMissingException(response);

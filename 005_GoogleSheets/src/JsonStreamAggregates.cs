@@ -195,7 +195,7 @@ namespace GoogleSheets
                                 this.scopes.PopScope();
                             }
                         }
-                        else if (Util.fY(e) ||
+                        else if (ErrorContext.fY(e) ||
                         (base.N.Q() != 0 &&
                         base.N.Q() != 1))
                         {
@@ -228,7 +228,7 @@ namespace GoogleSheets
         {
             int k;
             string l;
-            if (IsPending && Util.fY(e))
+            if (IsPending && ErrorContext.fY(e))
             {
                 if (EndsWithArray)
                 {

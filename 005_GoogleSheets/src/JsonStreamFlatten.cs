@@ -192,7 +192,7 @@ namespace GoogleSheets
             int z;
             try
             {
-                l = Util.fY(e);
+                l = ErrorContext.fY(e);
                 if(!pathTracker.IsEmpty())
                 {
                     if (e.Equals("]"))
@@ -273,7 +273,7 @@ namespace GoogleSheets
         {
             string path = O.y(V);
             // The first value whose path equals M is kept in f.
-            if (!akx && !Util.fY(M) && M.Equals(path))
+            if (!akx && !ErrorContext.fY(M) && M.Equals(path))
             {
                 f = E;
             }

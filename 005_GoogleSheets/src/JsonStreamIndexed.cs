@@ -116,7 +116,7 @@ namespace GoogleSheets
                                     // Every push records the buffer length first, so PopSegment
                                     // can cut the text back to exactly the state before this
                                     // token.
-                                    this.PushSegment("[", Util.fP(N.u(k)), "]");
+                                    this.PushSegment("[", ErrorContext.fP(N.u(k)), "]");
                                 }
                                 else
                                 {
@@ -137,7 +137,7 @@ namespace GoogleSheets
                                 v = !N.S(k).Equals("[");
                                 if (!v)
                                 {
-                                    this.PushSegment("[", Util.fP(N.u(k)), "]");
+                                    this.PushSegment("[", ErrorContext.fP(N.u(k)), "]");
                                 }
                                 else
                                 {
@@ -182,7 +182,7 @@ namespace GoogleSheets
                 try
                 {
                     base.WriteEnd(e);
-                    l = Util.fY(e);
+                    l = ErrorContext.fY(e);
                     if(!l)
                     {
                         // Only non-empty end tokens pop, matching the one segment pushed per
@@ -191,7 +191,7 @@ namespace GoogleSheets
                     }
                     // Row ids are refreshed on an empty end token only when V is exactly as long
                     // as the row path, that is, at the row's own level.
-                    l =(!this.UseKeyIndex || !base.o.X() || (!Util.fY(e) || !(this.V.K() == base.o.d().Length))); 
+                    l =(!this.UseKeyIndex || !base.o.X() || (!ErrorContext.fY(e) || !(this.V.K() == base.o.d().Length))); 
                     if(!l)
                     {
                         this.UpdateRowIndex(false);
@@ -215,7 +215,7 @@ namespace GoogleSheets
             string l;
             // For a mapped key such as path[2], the value is stored under that indexed key with
             // the element's current position in the array.
-            if(EndsWithArray && Util.fY(e))
+            if(EndsWithArray && ErrorContext.fY(e))
             {
                 k = N.M() - 1;
                 l = base.O.y(PathBuffer) + '[' + N.u(k) + ']';
@@ -281,7 +281,7 @@ namespace GoogleSheets
                 e.HZ(base.o.u());
                 // In mode 2 with a row key prefix, a row is sent only if it has a non-empty value
                 // at the row id column; any other mode or an empty prefix always sends.
-                if(ArrayMode != 2 || Util.fY(rowKeyPrefix) || (rowIdIndex >= 0 && !Util.fY(e.Hr(rowIdIndex))))
+                if(ArrayMode != 2 || ErrorContext.fY(rowKeyPrefix) || (rowIdIndex >= 0 && !ErrorContext.fY(e.Hr(rowIdIndex))))
                 {
                     if (base.t == null)
                     {
@@ -378,16 +378,16 @@ namespace GoogleSheets
                                 z = ((l.Length + (e ? 2 : 0)) != base.o.d().Length);
                                 if (!z)
                                 {
-                                    z = Util.fY(rowKeyPrefix);
+                                    z = ErrorContext.fY(rowKeyPrefix);
                                     if (!z)
                                     {
                                         v = l.ToString() + '/' + rowKeyPrefix + IdField;
                                         z = !akn.ContainsKey(v);
                                         if(!z)
                                         {
-                                            base.o.q(v, (string)akn.O(v), Util.fP(branchCounts[0]));
+                                            base.o.q(v, (string)akn.O(v), ErrorContext.fP(branchCounts[0]));
                                         } else {
-                                            base.o.q(v, rowKeyPrefix + IdField, Util.fP(branchCounts[0]));
+                                            base.o.q(v, rowKeyPrefix + IdField, ErrorContext.fP(branchCounts[0]));
                                         }
                                     }
                                     branchCounts[1]++;
@@ -396,7 +396,7 @@ namespace GoogleSheets
                                     if(!z)
                                     {
                                         var id = (string)akn.O(m);
-                                        base.o.q(m, id, Util.fP(branchCounts[1]));
+                                        base.o.q(m, id, ErrorContext.fP(branchCounts[1]));
                                         // rowIdIndex is fixed at the first row whose column set
                                         // holds the id name; later rows reuse that column and
                                         // Flush filters on it.
@@ -406,7 +406,7 @@ namespace GoogleSheets
                                             rowIdIndex = (int)base.o.u().O(id);
                                         }
                                     } else {
-                                        base.o.q(m, IdField, Util.fP(branchCounts[1]));
+                                        base.o.q(m, IdField, ErrorContext.fP(branchCounts[1]));
                                         z = !(rowIdIndex < 0 && base.o.u().ContainsKey(IdField));
                                         if (!z)
                                         {
@@ -423,15 +423,15 @@ namespace GoogleSheets
                                     var ol = base.o.d().Equals(ag);
                                     if(ol)
                                     {
-                                        if(!Util.fY(rowKeyPrefix))
+                                        if(!ErrorContext.fY(rowKeyPrefix))
                                         {
                                             v = base.o.d() + '/' + rowKeyPrefix + IdField;
                                             z = !akn.ContainsKey(v);
                                             if (!z)
                                             {
-                                                base.o.q(v, (string)akn.O(v), Util.fP(branchCounts[0]));
+                                                base.o.q(v, (string)akn.O(v), ErrorContext.fP(branchCounts[0]));
                                             } else {
-                                                base.o.q(v, rowKeyPrefix + IdField, Util.fP(branchCounts[0]));
+                                                base.o.q(v, rowKeyPrefix + IdField, ErrorContext.fP(branchCounts[0]));
                                             }
                                         }
                                         branchCounts[1]++;
@@ -440,14 +440,14 @@ namespace GoogleSheets
                                         if(!z)
                                         {
                                             var id = (string)akn.O(m);
-                                            base.o.q(m, id, Util.fP(branchCounts[1]));
+                                            base.o.q(m, id, ErrorContext.fP(branchCounts[1]));
                                             z = !(rowIdIndex < 0 && base.o.u().ContainsKey(id));
                                             if (!z)
                                             {
                                                 rowIdIndex = (int)base.o.u().O(id);
                                             }
                                         } else {
-                                            base.o.q(m, IdField, Util.fP(branchCounts[1]));
+                                            base.o.q(m, IdField, ErrorContext.fP(branchCounts[1]));
                                             z = !(rowIdIndex < 0 && base.o.u().ContainsKey(IdField));
                                             if (!z)
                                             {
@@ -514,9 +514,9 @@ namespace GoogleSheets
                             z = !akn.ContainsKey(v);
                             if(!z)
                             {
-                                base.o.q(v, (string)akn.O(v), Util.fP(branchCounts[ac]));
+                                base.o.q(v, (string)akn.O(v), ErrorContext.fP(branchCounts[ac]));
                             } else {
-                                base.o.q(v, branchKeys[ac], Util.fP(branchCounts[ac]));
+                                base.o.q(v, branchKeys[ac], ErrorContext.fP(branchCounts[ac]));
                             }
                         }
                     }

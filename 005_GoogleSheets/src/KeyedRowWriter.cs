@@ -17,8 +17,8 @@ namespace GoogleSheets {
             isFirstRow = true;
         }
         public override void Initialize(IRequestContext context) {
-            primaryKeyIdentifier = Util.YI(context.HY("primaryKeyIdentifier"), "id");
-            orientation = Util.YI(context.HY("Orientation"), "Vertical");
+            primaryKeyIdentifier = ErrorContext.YI(context.HY("primaryKeyIdentifier"), "id");
+            orientation = ErrorContext.YI(context.HY("Orientation"), "Vertical");
             base.Initialize(context);
             hasIndexedColumns = true;
         }
@@ -49,7 +49,7 @@ namespace GoogleSheets {
         protected internal override string GetDummyName(Int32 index) {
             // Positions 0 and 1 are reserved, so index 2 is the first column; the "rows" test here
             // must match the Orientation input.
-            string rowID = Util.YP(orientation, "rows") ? A1Range.ToColumnLetters(index - 2) : "R" + (index - 2);
+            string rowID = ErrorContext.YP(orientation, "rows") ? A1Range.ToColumnLetters(index - 2) : "R" + (index - 2);
             return rowID;
         }
     }

@@ -3,7 +3,7 @@ namespace GoogleSheets {
     public string GetHelp(){
       string s = "";
       s +=
-        "<mirorel:info title='[rss:attr | " + Util.GetFunctionName(this) + "()]'" +
+        "<mirorel:info title='[rss:attr | " + ErrorContext.GetFunctionName(this) + "()]'" +
             " desc='Returns the last modification time of the file represented by the " +
             "attribute value.'"+ ">"+
           "<ns prefix='Path'" +
@@ -17,7 +17,7 @@ namespace GoogleSheets {
     /// Last write time of the file in the "s" pattern; an empty path gives the empty string.
     /// </summary>
     public override string Evaluate(string av, string[] toks){
-      if(Util.fY(av)){ return ""; }
+      if(ErrorContext.fY(av)){ return ""; }
       // For a file that does not exist, FileInfo reports a placeholder time instead of throwing.
       System.IO.FileInfo fi = new System.IO.FileInfo(av);
       NumberFormatter temp = new NumberFormatter(fi.LastWriteTime);

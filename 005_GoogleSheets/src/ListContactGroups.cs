@@ -16,8 +16,8 @@ namespace GoogleSheets
     {
       string feedUrl=ContactsFeedClient.DefaultGroupsFeedUrl;
 
-      if(Util.s())
-        Util.OU(context,null);
+      if(ErrorContext.s())
+        ErrorContext.OU(context,null);
 
       // parse input
       agt=context;
@@ -27,7 +27,7 @@ namespace GoogleSheets
       string maxResults=context.HY("maxresults");
       // Each filter is added only when its input is non-empty, so an omitted input leaves the
       // service default in place.
-      if(!Util.fY(maxResults))
+      if(!ErrorContext.fY(maxResults))
       {
         // The input is passed through BoolParser.ToInt and the result is turned back into text before
         // it is sent.
@@ -35,13 +35,13 @@ namespace GoogleSheets
       }
 
       string startIndex=context.HY("startindex");
-      if(!Util.fY(startIndex))
+      if(!ErrorContext.fY(startIndex))
       {
         queryParams.p("start-index",(""+BoolParser.ToInt(startIndex)));
       }
       
       string startModifiedDate=context.HY("startmodifieddate");
-      if(!Util.fY(startModifiedDate))
+      if(!ErrorContext.fY(startModifiedDate))
       {
         string formattedDate;
         // Any failure from FormatDate is turned into an error that names the bad input, so the raw
@@ -60,7 +60,7 @@ namespace GoogleSheets
       }
 
       string endModifiedDate=context.HY("endmodifieddate");
-      if(!Util.fY(endModifiedDate))
+      if(!ErrorContext.fY(endModifiedDate))
       {
         string formattedDate;
         try
@@ -75,7 +75,7 @@ namespace GoogleSheets
       }
 
       string showDeleted=context.HY("showdeleted");
-      if(!Util.fY(showDeleted))
+      if(!ErrorContext.fY(showDeleted))
       {
         // The value is normalized through BoolParser.IsTrue before it goes into the query.
         queryParams.p("showdeleted",(""+BoolParser.IsTrue(showDeleted)));
@@ -86,7 +86,7 @@ namespace GoogleSheets
 
       response=SendRequestWithVersion(GoogleServiceBase.GetAction,null,authToken,feedUrl,"3.0");
 
-      if(Util.fY(response))
+      if(ErrorContext.fY(response))
         throw ApiErrorFactory.Create("ContactGroupListException","No results were returned.");
 
       Reader=new FeedCacheSettings();

@@ -16,8 +16,8 @@ namespace GoogleSheets
     {
       string feedUrl;
 
-      if(Util.s())
-        Util.OU(context,null);
+      if(ErrorContext.s())
+        ErrorContext.OU(context,null);
 
       // parse input
       agt=context;
@@ -25,7 +25,7 @@ namespace GoogleSheets
 
       // An empty domain uses the default contacts feed; any other value builds the feed URL for
       // that domain.
-      if(Util.fY(context.HY("domain")))
+      if(ErrorContext.fY(context.HY("domain")))
       {
         feedUrl=ContactsFeedClient.DefaultContactsFeedUrl;
       }
@@ -38,19 +38,19 @@ namespace GoogleSheets
       string maxResults=context.HY("maxresults");
       // Each filter is added only when its input is non-empty; paging values pass through
       // BoolParser.ToInt and are sent as text.
-      if(!Util.fY(maxResults))
+      if(!ErrorContext.fY(maxResults))
       {
         queryParams.p("max-results",(""+BoolParser.ToInt(maxResults)));
       }
 
       string startIndex=context.HY("startindex");
-      if(!Util.fY(startIndex))
+      if(!ErrorContext.fY(startIndex))
       {
         queryParams.p("start-index",(""+BoolParser.ToInt(startIndex)));
       }
       
       string startModifiedDate=context.HY("startmodifieddate");
-      if(!Util.fY(startModifiedDate))
+      if(!ErrorContext.fY(startModifiedDate))
       {
         string formattedDate;
         // A date that FormatDate cannot handle is reported with the input text rather than the
@@ -68,7 +68,7 @@ namespace GoogleSheets
       }
 
       string endModifiedDate=context.HY("endmodifieddate");
-      if(!Util.fY(endModifiedDate))
+      if(!ErrorContext.fY(endModifiedDate))
       {
         string formattedDate;
         try
@@ -83,20 +83,20 @@ namespace GoogleSheets
       }
 
       string group=context.HY("group");
-      if(!Util.fY(group))
+      if(!ErrorContext.fY(group))
       {
         // The group value is sent unchanged; the operation description asks for a group id here.
         queryParams.p("group",group);
       }
 
       string showDeleted=context.HY("showdeleted");
-      if(!Util.fY(showDeleted))
+      if(!ErrorContext.fY(showDeleted))
       {
         queryParams.p("showdeleted",(""+BoolParser.IsTrue(showDeleted)));
       }
 
       string query=context.HY("query");
-      if(!Util.fY(query))
+      if(!ErrorContext.fY(query))
       {
         // The search text is sent unchanged as q, a full-text query on contact fields.
         queryParams.p("q",query);
@@ -109,7 +109,7 @@ namespace GoogleSheets
       response=SendRequestWithVersion(GoogleServiceBase.GetAction,null,this.authToken,feedUrl,"3.0");
 
       // An empty response is raised as an error instead of parsing an empty feed.
-      if(Util.fY(response))
+      if(ErrorContext.fY(response))
         throw ApiErrorFactory.Create("ContactListException","No results were returned.");
 
       Reader=new FeedCacheSettings();

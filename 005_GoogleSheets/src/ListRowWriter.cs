@@ -15,10 +15,10 @@ namespace GoogleSheets
 
 
         public override void Initialize(IRequestContext olEContext) {
-            hasHeader = Util.Ys(olEContext.HY("header"), false);
-            isColumnOrientation = Util.YP(olEContext.HY("Orientation"), "columns");
-            primaryKey = Util.YI(olEContext.HY("PrimaryKey"), "id");
-            respectCase = Util.Ys(olEContext.HY("transform:respectcase"), false);
+            hasHeader = ErrorContext.Ys(olEContext.HY("header"), false);
+            isColumnOrientation = ErrorContext.YP(olEContext.HY("Orientation"), "columns");
+            primaryKey = ErrorContext.YI(olEContext.HY("PrimaryKey"), "id");
+            respectCase = ErrorContext.Ys(olEContext.HY("transform:respectcase"), false);
             values = new ObjectMap();
         }
         public override void ProcessRow(Item ojDXRow) {

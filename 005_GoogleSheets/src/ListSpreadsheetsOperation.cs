@@ -7,7 +7,7 @@ namespace GoogleSheets {
 
     public void Execute(IRequestContext xml) {
 
-      if (Util.s()) Util.OU(xml, null);
+      if (ErrorContext.s()) ErrorContext.OU(xml, null);
       agt = xml;
       string connName = GetAuthToken(xml, GoogleSheetsBase.ServiceName);
       string feedName = GoogleSheetsBase.FeedsBaseUrl + "spreadsheets/private/full";

@@ -13,41 +13,41 @@ namespace GoogleSheets {
 
 		public override void SendRequest() {
 			// use property if available
-			if (!Util.fY(u.GetConnectionProperty("SpreadsheetId")))
+			if (!ErrorContext.fY(u.GetConnectionProperty("SpreadsheetId")))
 			{
-				spreadsheetIds = Util.aH(Util.KY(u.GetConnectionProperty("SpreadsheetId"), ","));
+				spreadsheetIds = ErrorContext.aH(ErrorContext.KY(u.GetConnectionProperty("SpreadsheetId"), ","));
 			}
 			else
 			{
 				spreadsheetSetting = u.GetConnectionProperty("Spreadsheet");
-				if (!Util.fY(spreadsheetSetting))
+				if (!ErrorContext.fY(spreadsheetSetting))
 				{
-					AddSpreadsheets(Util.KY(spreadsheetSetting, ","));
+					AddSpreadsheets(ErrorContext.KY(spreadsheetSetting, ","));
 				}
 			}
 			if (spreadsheetIds.GetCount() <= 0)
 			{
 				string folderIdSetting = u.GetConnectionProperty("FolderId");
 				string folderNameSetting = u.GetConnectionProperty("FolderName");
-				if (!Util.fY(folderIdSetting))
+				if (!ErrorContext.fY(folderIdSetting))
 				{
-					folderIds = Util.aH(Util.KY(folderIdSetting, ","));
+					folderIds = ErrorContext.aH(ErrorContext.KY(folderIdSetting, ","));
 					filterByFolder = true;
 				}
-				if (!Util.fY(folderNameSetting))
+				if (!ErrorContext.fY(folderNameSetting))
 				{
-					folderNames = Util.aH(Util.KY(folderNameSetting, ","));
+					folderNames = ErrorContext.aH(ErrorContext.KY(folderNameSetting, ","));
 					filterByFolder = true;
 				}
 			}
 			// UseSimpleNames defaults to false when the property is unset or unparsable.
-			bool useSimpleNames = Util.Ys(u.GetConnectionProperty("UseSimpleNames"), false);
+			bool useSimpleNames = ErrorContext.Ys(u.GetConnectionProperty("UseSimpleNames"), false);
 			KeyIndexMap<string, TableDefinition> definedTables = ParseDefinedTables();
 			dbf.HJ("NextPageToken");
 			dbf.YT("requesttype", "GET");
 			// With ShowTrashedFiles on, the query starts with the mimeType clause alone; otherwise
 			// the trashed filter is prefixed to it.
-			string query = Util.Ys(dbf.Hr("ShowTrashedFiles"), false) ? "" : "trashed=false and ";
+			string query = ErrorContext.Ys(dbf.Hr("ShowTrashedFiles"), false) ? "" : "trashed=false and ";
 			// When folder names are given, the first listing looks for folders, not spreadsheets;
 			// ListSpreadsheets later swaps the mimeType back once folder ids are resolved.
 			if (folderNames.GetCount() > 0)
@@ -61,9 +61,9 @@ namespace GoogleSheets {
 			dbf.YT("query", query);
 			// With an APIKey, only explicit ids work, because the listing and name lookups go
 			// through Drive searches that this mode cannot use.
-			if (!Util.fY(dbf.Hr("APIKey")))
+			if (!ErrorContext.fY(dbf.Hr("APIKey")))
 			{
-				if (Util.fY(spreadsheetSetting))
+				if (ErrorContext.fY(spreadsheetSetting))
 				{
 					throw ErrorMessages.CreateException("500", "You must specify at least one Spreadsheet Id while using the APIKey authentication.");
 				}
@@ -85,10 +85,10 @@ namespace GoogleSheets {
 					{
 						spreadsheetId = ((Item)source).Hr("id");
 					}
-					else spreadsheetId = Util.PJ(source);
+					else spreadsheetId = ErrorContext.PJ(source);
 					// The key is appended to the URL only when an APIKey is set; otherwise the
 					// request relies on the OAuth token carried by dbf.
-					string url = (Util.fY(dbf.Hr("APIKey"))) ? "https://sheets.googleapis.com/v4/spreadsheets/" + spreadsheetId + "?includeGridData=false" :
+					string url = (ErrorContext.fY(dbf.Hr("APIKey"))) ? "https://sheets.googleapis.com/v4/spreadsheets/" + spreadsheetId + "?includeGridData=false" :
 						"https://sheets.googleapis.com/v4/spreadsheets/" + spreadsheetId + "?includeGridData=false&key=" + dbf.Hr("APIKey");
 					// Each sheet's properties become one row, and the spreadsheet-level locale, id
 					// and title are copied onto every row under the double-underscore names read
@@ -112,13 +112,13 @@ namespace GoogleSheets {
 						// failure aborts the listing with the spreadsheet id appended.
 						if (exception is NotFoundError)
 						{
-							retryWaitTime = Util.YD(u.GetConnectionProperty("RetryWaitTime"), 2000);
-							remainingRetries = Util.YD(u.GetConnectionProperty("MaximumRequestRetries"), 4);
+							retryWaitTime = ErrorContext.YD(u.GetConnectionProperty("RetryWaitTime"), 2000);
+							remainingRetries = ErrorContext.YD(u.GetConnectionProperty("MaximumRequestRetries"), 4);
 							sheetRows = RequestWithRetry(dbf, P);
 						}
 						else
 						{
-							throw new ApiException("500", Util.ar(exception) + " SpreadsheetId:" + spreadsheetId);
+							throw new ApiException("500", ErrorContext.ar(exception) + " SpreadsheetId:" + spreadsheetId);
 						}
 					}
 					// sheetRows is a field, so when a request fails and is retried the rows read
@@ -166,15 +166,15 @@ namespace GoogleSheets {
 					}
 					// When nothing narrows the listing, the final error suggests limiting it by
 					// spreadsheet or folder instead of repeating the raw message.
-					if (Util.fY(u.GetConnectionProperty("folderid")) && Util.fY(u.GetConnectionProperty("foldername")) && Util.fY(u.GetConnectionProperty("spreadsheet")))
+					if (ErrorContext.fY(u.GetConnectionProperty("folderid")) && ErrorContext.fY(u.GetConnectionProperty("foldername")) && ErrorContext.fY(u.GetConnectionProperty("spreadsheet")))
 					{
 						{
 							throw new ApiException("500", "Use Spreadsheet/Folder connection property to avoid 429 and list subset of sheets");
 						}
 					}
-					throw new ApiException("500", Util.ar(ex));
+					throw new ApiException("500", ErrorContext.ar(ex));
 				}
-				throw new ApiException("500", Util.ar(ex));
+				throw new ApiException("500", ErrorContext.ar(ex));
 			}
 		}
 
@@ -182,7 +182,7 @@ namespace GoogleSheets {
 		{
 			// Explicit spreadsheet ids or names skip the Drive listing entirely; names are turned
 			// into ids first and appended after the given ids.
-			if (!Util.fY(spreadsheetSetting) || !Util.fY(u.GetConnectionProperty("SpreadsheetId")))
+			if (!ErrorContext.fY(spreadsheetSetting) || !ErrorContext.fY(u.GetConnectionProperty("SpreadsheetId")))
 			{
 				if (!idsOnly)
 				{
@@ -293,7 +293,7 @@ namespace GoogleSheets {
 		public static string BuildNameQuery(ExpressionList<string> names, Item request)
 		{
 			string query = request.Hr("query");
-			if (!Util.fY(query))
+			if (!ErrorContext.fY(query))
 			{
 				query += " AND (";
 			}
@@ -355,7 +355,7 @@ namespace GoogleSheets {
                     {
                         // A definition matches either "SpreadsheetTitle_SheetTitle" or
                         // "SpreadsheetId_SheetTitle"; only the first matching sheet is used.
-                        if (Util.YP(definition.TargetName, sheet.SpreadsheetTitle + "_" + sheet.SheetTitle) || Util.YP(definition.TargetName, sheet.SpreadsheetId + "_" + sheet.SheetTitle))
+                        if (ErrorContext.YP(definition.TargetName, sheet.SpreadsheetTitle + "_" + sheet.SheetTitle) || ErrorContext.YP(definition.TargetName, sheet.SpreadsheetId + "_" + sheet.SheetTitle))
                         {
                             found = true;
                             sheet.TableName = tableName;
@@ -365,7 +365,7 @@ namespace GoogleSheets {
                             // Only definitions with a range hide the sheet's default table; a
                             // definition without a range leaves the full-sheet table emitted as
                             // well.
-                            if (!Util.fY(definition.RangeName))
+                            if (!ErrorContext.fY(definition.RangeName))
                             {
                                 definedSheets.R((sheet.SpreadsheetTitle + "_" + sheet.SheetTitle).ToLower(), sheet);
                             }
@@ -398,7 +398,7 @@ namespace GoogleSheets {
 			P.ar("other:SheetId", sheet.SheetId);
 			P.ar("other:Culture", sheet.Culture);
 			P.ar("other:Range", sheet.Range);
-			P.ar("other:IsUserDefine", Util.fx(sheet.IsUserDefined));
+			P.ar("other:IsUserDefine", ErrorContext.fx(sheet.IsUserDefined));
 			P.le();
 		}
 
@@ -424,16 +424,16 @@ namespace GoogleSheets {
 		{
 			KeyIndexMap<string, TableDefinition> tables = new KeyIndexMap<string, TableDefinition>();
 			string setting = u.GetConnectionProperty("DefineTables");
-			if (!Util.fY(setting))
+			if (!ErrorContext.fY(setting))
 			{
-				string[] entries = Util.L(setting, true, ",", true);
+				string[] entries = ErrorContext.L(setting, true, ",", true);
 				if (entries.Length > 0)
 				{
 					foreach (string entry in entries)
 					{
-						string[] parts = Util.L(entry, false, "=", true);
+						string[] parts = ErrorContext.L(entry, false, "=", true);
 						TableDefinition definition = null;
-						if (parts.Length == 2 && !Util.fY(parts[0]) && !Util.fY(parts[1]))
+						if (parts.Length == 2 && !ErrorContext.fY(parts[0]) && !ErrorContext.fY(parts[1]))
 						{
                             if (parts[1].Contains("!") || parts[1].Contains("#"))
                             {
@@ -474,7 +474,7 @@ namespace GoogleSheets {
 		{
 			if (simplify)
 			{
-				name = Util.fH(name);
+				name = ErrorContext.fH(name);
 			}
 			string key = name.ToLower();
 			if (counts.ContainsKey(key))
@@ -523,7 +523,7 @@ namespace GoogleSheets {
 		public override void ProcessRow(Item row)
 		{
 			nextPageToken = row.Hr("NextPageToken");
-			if (Util.YP(row.Hr("mimetype"), "application/vnd.google-apps.spreadsheet"))
+			if (ErrorContext.YP(row.Hr("mimetype"), "application/vnd.google-apps.spreadsheet"))
 			{
 				foundSpreadsheets.Add(row);
 			}

@@ -13,8 +13,8 @@ namespace GoogleSheets
       /// </summary>
       public void Execute(IRequestContext context)
       {
-         if (Util.s())
-            Util.OU(context, null);
+         if (ErrorContext.s())
+            ErrorContext.OU(context, null);
          
          agt = context;
          
@@ -26,13 +26,13 @@ namespace GoogleSheets
          String maxResults = context.HY("maxresults");
          String pageToken = context.HY("pagetoken");
          
-         if (!Util.fY(maxResults)) {
+         if (!ErrorContext.fY(maxResults)) {
             // maxResults, when present, is always the first parameter, so it opens the query with
             // "?".
             url = url + "?maxResults=" + maxResults;
          }
          
-         if (!Util.fY(pageToken)) {
+         if (!ErrorContext.fY(pageToken)) {
             // pageToken joins with "&" if maxResults already opened the query, and with "?"
             // otherwise. Both inputs give ...lists?maxResults=10&pageToken=X. Only a token gives
             // ...lists?pageToken=X.
@@ -44,7 +44,7 @@ namespace GoogleSheets
             response = base.SendRequest(GoogleServiceBase.GetAction, null, authToken, url);
          }
          catch (ApiException ex) {
-            if (!Util.fY(response)) {
+            if (!ErrorContext.fY(response)) {
                throw new ParameterMissingException(response);
             }
 

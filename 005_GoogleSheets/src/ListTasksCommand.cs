@@ -13,8 +13,8 @@ namespace GoogleSheets
       /// </summary>
       public void Execute(IRequestContext context)
       {
-         if (Util.s())
-            Util.OU(context, null);
+         if (ErrorContext.s())
+            ErrorContext.OU(context, null);
          
          agt = context;
          
@@ -23,7 +23,7 @@ namespace GoogleSheets
          String taskListId = context.HY("tasklistid");
 
          // Input validation.
-         if (Util.fY(taskListId))
+         if (ErrorContext.fY(taskListId))
             throw new ParameterMissingException("The 'tasklistid' parameter must be specified.");
          
          // The path becomes lists/{tasklistid}/tasks. The id has to be in the path before the
@@ -39,44 +39,44 @@ namespace GoogleSheets
          String updatedMin = context.HY("updatedmin");
          // showcompleted defaults to true, while showdeleted and showhidden default to false.
          // Describe states the same defaults, so change both places together.
-         bool showCompleted = Util.Ys(context.HY("showcompleted"), true);
-         bool showDeleted = Util.Ys(context.HY("showdeleted"), false);
-         bool showHidden = Util.Ys(context.HY("showhidden"), false);
+         bool showCompleted = ErrorContext.Ys(context.HY("showcompleted"), true);
+         bool showDeleted = ErrorContext.Ys(context.HY("showdeleted"), false);
+         bool showHidden = ErrorContext.Ys(context.HY("showhidden"), false);
          // The three flags are always sent, so this first parameter can open the query with "?"
          // and every later one can use "&". For tasklistid "abc", the URL so far ends in
          // lists/abc/tasks?showCompleted=...
-         url = url + "?showCompleted=" + Util.fx(showCompleted);
-         url = url + "&showDeleted=" + Util.fx(showDeleted);
-         url = url + "&showHidden=" + Util.fx(showHidden);
+         url = url + "?showCompleted=" + ErrorContext.fx(showCompleted);
+         url = url + "&showDeleted=" + ErrorContext.fx(showDeleted);
+         url = url + "&showHidden=" + ErrorContext.fx(showHidden);
          
          // Each optional filter is appended only when the fY check on it fails, in the order
          // listed. Values go in exactly as supplied, so a timestamp such as
          // 2010-10-15T11:03:47.681Z reaches the URL unchanged.
-         if (!Util.fY(maxResults)) {
+         if (!ErrorContext.fY(maxResults)) {
             url = url + "&maxResults=" + maxResults;
          }
          
-         if (!Util.fY(pageToken)) {
+         if (!ErrorContext.fY(pageToken)) {
             url = url + "&pageToken=" + pageToken;
          }
          
-         if (!Util.fY(completedMax)) {
+         if (!ErrorContext.fY(completedMax)) {
             url = url + "&completedMax=" + completedMax;
          }
          
-         if (!Util.fY(completedMin)) {
+         if (!ErrorContext.fY(completedMin)) {
             url = url + "&completedMin=" + completedMin;
          }
          
-         if (!Util.fY(dueMax)) {
+         if (!ErrorContext.fY(dueMax)) {
             url = url + "&dueMax=" + dueMax;
          }
          
-         if (!Util.fY(dueMin)) {
+         if (!ErrorContext.fY(dueMin)) {
             url = url + "&dueMin=" + dueMin;
          }
          
-         if (!Util.fY(updatedMin)) {
+         if (!ErrorContext.fY(updatedMin)) {
             url = url + "&updatedMin=" + updatedMin;
          }
 
@@ -85,7 +85,7 @@ namespace GoogleSheets
             response = base.SendRequest(GoogleServiceBase.GetAction, null, authToken, url);
          }
          catch (ApiException ex) {
-            if (!Util.fY(response)) {
+            if (!ErrorContext.fY(response)) {
                throw new ParameterMissingException(response);
             }
 

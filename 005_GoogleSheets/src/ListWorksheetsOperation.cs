@@ -13,7 +13,7 @@ namespace GoogleSheets {
 
 
     public void Execute(IRequestContext xml) {
-      if (Util.s()) Util.OU(xml, null);
+      if (ErrorContext.s()) ErrorContext.OU(xml, null);
       agt = xml;
 
       // connection name
@@ -30,18 +30,18 @@ namespace GoogleSheets {
 
       // Inputs are tried in the order feedlink, id, name; the first non-empty one wins and the
       // others are ignored.
-      if (!Util.fY(feedLink)) {
+      if (!ErrorContext.fY(feedLink)) {
         feedName = feedLink;
-      } else if (!Util.fY(id)) {
+      } else if (!ErrorContext.fY(id)) {
         // Only the text after the last "/" of the id is used as the spreadsheet key. For example,
         // ".../spreadsheets/abc" becomes FeedsBaseUrl + "worksheets/abc/private/full". An id with
         // no "/" is used whole.
         feedName = GoogleSheetsBase.FeedsBaseUrl + "worksheets/" + StringHelper.SubstringFrom(id, id.LastIndexOf("/") + 1) + "/private/full";
-      } else if (!Util.fY(name)) {
+      } else if (!ErrorContext.fY(name)) {
         // Looking up by name costs an extra request to find the spreadsheet's worksheets feed. An
         // empty result means no match was found.
         feedName = FindContentSource(xml, connName);
-        if (Util.fY(feedName))
+        if (ErrorContext.fY(feedName))
           throw ApiErrorFactory.Create("ListWorksheetsException", "The specified spreadsheet or worksheet cannot be found.");
       } else {
         throw ApiErrorFactory.Create("ListWorksheetsException", "The feed link, Id, or name must be specified.");

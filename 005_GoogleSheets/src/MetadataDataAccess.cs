@@ -134,79 +134,79 @@ namespace GoogleSheets
         {
             ColumnSet result;
 
-            if (Util.EqualsIC("sys_catalogs", table))
+            if (ErrorContext.EqualsIC("sys_catalogs", table))
             {
                 result = Sys_Catalogs();
             }
-            else if (Util.EqualsIC("sys_schemas", table))
+            else if (ErrorContext.EqualsIC("sys_schemas", table))
             {
                 result = Sys_Schemas();
             }
-            else if (Util.EqualsIC("sys_tables", table))
+            else if (ErrorContext.EqualsIC("sys_tables", table))
             {
                 result = Sys_Tables();
             }
-            else if (Util.EqualsIC("sys_views", table))
+            else if (ErrorContext.EqualsIC("sys_views", table))
             {
                 result = Sys_Views();
             }
-            else if (Util.EqualsIC("sys_tablesviews", table))
+            else if (ErrorContext.EqualsIC("sys_tablesviews", table))
             {
                 result = Sys_TablesViews();
             }
-            else if (Util.EqualsIC("sys_tablecolumns", table))
+            else if (ErrorContext.EqualsIC("sys_tablecolumns", table))
             {
                 result = Sys_TableColumns();
             }
-            else if (Util.EqualsIC("sys_viewcolumns", table))
+            else if (ErrorContext.EqualsIC("sys_viewcolumns", table))
             {
                 result = Sys_ViewColumns();
             }
-            else if (Util.EqualsIC("sys_procedures", table))
+            else if (ErrorContext.EqualsIC("sys_procedures", table))
             {
                 result = Sys_Procedures();
             }
-            else if (Util.EqualsIC("sys_procedureparameters", table))
+            else if (ErrorContext.EqualsIC("sys_procedureparameters", table))
             {
                 result = Sys_ProcedureParameters();
             }
-            else if (Util.EqualsIC("sys_keycolumns", table))
+            else if (ErrorContext.EqualsIC("sys_keycolumns", table))
             {
                 result = Sys_KeyColumns();
             }
-            else if (Util.EqualsIC("sys_foreignkeys", table))
+            else if (ErrorContext.EqualsIC("sys_foreignkeys", table))
             {
                 result = Sys_ForeignKeys();
             }
-            else if (Util.EqualsIC("sys_connection_props", table) || Util.EqualsIC("sys_connection_properties", table))
+            else if (ErrorContext.EqualsIC("sys_connection_props", table) || ErrorContext.EqualsIC("sys_connection_properties", table))
             {
                 result = Sys_Connection_Properties();
             }
-            else if (Util.EqualsIC("sys_sqlinfo", table))
+            else if (ErrorContext.EqualsIC("sys_sqlinfo", table))
             {
                 result = Sys_SQLInfo();
             }
-            else if (Util.EqualsIC("sys_querystats", table))
+            else if (ErrorContext.EqualsIC("sys_querystats", table))
             {
                 result = Sys_QueryStats();
             }
-            else if (Util.EqualsIC("sys_syncstatus", table))
+            else if (ErrorContext.EqualsIC("sys_syncstatus", table))
             {
                 result = Sys_SyncStatus();
             }
-            else if (Util.EqualsIC("sys_identity", table))
+            else if (ErrorContext.EqualsIC("sys_identity", table))
             {
                 result = Sys_Identity();
             }
-            else if (Util.EqualsIC("sys_indexes", table))
+            else if (ErrorContext.EqualsIC("sys_indexes", table))
             {
                 result = Sys_Indexes();
             }
-            else if (Util.EqualsIC("sys_options", table))
+            else if (ErrorContext.EqualsIC("sys_options", table))
             {
                 result = Sys_Options();
             }
-            else if (Util.EqualsIC("sys_information", table))
+            else if (ErrorContext.EqualsIC("sys_information", table))
             {
                 result = Sys_Information();
             }
@@ -238,13 +238,13 @@ namespace GoogleSheets
             KeyIndexMap<string, ColumnSet> mapping = new KeyIndexMap<string, ColumnSet>();
             // Column rewriting only runs when the FROM clause names a table. A query without one
             // skips the mapping and the visitors and goes straight to execution.
-            if (sqlTable != null && !Util.IsEmpty(sqlTable.GetName()))
+            if (sqlTable != null && !ErrorContext.IsEmpty(sqlTable.GetName()))
             {
                 // GetColumns also builds and caches the static column lists that the listings
                 // below depend on. For example, tablesViewsColumnIndex only exists after
                 // Sys_TablesViews has run.
                 ColumnInfo[] columns = GetColumns(sqlTable.GetCatalog(), sqlTable.GetSchema(), sqlTable.GetName());
-                if (!Util.IsEmpty(select.GetTableName()))
+                if (!ErrorContext.IsEmpty(select.GetTableName()))
                 {
                     // The mapping is keyed by the lower-cased table name as written in the query,
                     // so the visitors must look it up in lower case.
@@ -273,7 +273,7 @@ namespace GoogleSheets
 
                 // IsPseudoColumn is read from the WHERE clause. When it is true, the column
                 // listings return only pseudo columns.
-                isPseudoColumn = Util.ToBoolean(GetColumnValue(select, "IsPseudoColumn", parameters), false);
+                isPseudoColumn = ErrorContext.ToBoolean(GetColumnValue(select, "IsPseudoColumn", parameters), false);
 
                 String catalogCtx = GetColumnValue(select, "CatalogName", parameters);
                 // Qualifier-stripped values go into fields, not locals, because the Get* helpers
@@ -296,7 +296,7 @@ namespace GoogleSheets
                 }
                 else
                 {
-                    schemaCtx = Util.OneLevelUnwrap(schema, ckWord) ? null : ckWord.ToString();
+                    schemaCtx = ErrorContext.OneLevelUnwrap(schema, ckWord) ? null : ckWord.ToString();
                 }
                 if (table == null)
                 {
@@ -304,7 +304,7 @@ namespace GoogleSheets
                 }
                 else
                 {
-                    tableCtx = Util.OneLevelUnwrap(table, ckWord) ? null : ckWord.ToString();
+                    tableCtx = ErrorContext.OneLevelUnwrap(table, ckWord) ? null : ckWord.ToString();
                 }
                 if (column == null)
                 {
@@ -312,7 +312,7 @@ namespace GoogleSheets
                 }
                 else
                 {
-                    columnCtx = Util.OneLevelUnwrap(column, ckWord) ? null : ckWord.ToString();
+                    columnCtx = ErrorContext.OneLevelUnwrap(column, ckWord) ? null : ckWord.ToString();
                 }
 
                 Object whereClauseEvaluation = select.GetCriteria() == null ? null : select.GetCriteria().Evaluate();
@@ -323,48 +323,48 @@ namespace GoogleSheets
                 // lists normally.
                 if (select.GetCriteria() == null || (whereClauseEvaluation != null && !whereClauseEvaluation.Equals(false)))
                 {
-                    if (Util.EqualsIC("sys_catalogs", select.GetTableName()))
+                    if (ErrorContext.EqualsIC("sys_catalogs", select.GetTableName()))
                     {
                         values = GetCatalogs(customCatalogColumns);
                     }
-                    else if (Util.EqualsIC("sys_schemas", select.GetTableName()))
+                    else if (ErrorContext.EqualsIC("sys_schemas", select.GetTableName()))
                     {
                         values = GetSchemas(catalogCtx);
                     }
-                    else if (Util.EqualsIC("sys_tables", select.GetTableName()))
+                    else if (ErrorContext.EqualsIC("sys_tables", select.GetTableName()))
                     {
                         // TableType can match several values, for example from an IN list, so all
                         // of them are collected. null means no type filter.
                         String[] getTypes = GetWhereValues(select, "TableType", parameters);
                         values = GetTables(catalogCtx, schemaCtx, tableCtx, getTypes, customTableColumns);
                     }
-                    else if (Util.EqualsIC("sys_views", select.GetTableName()))
+                    else if (ErrorContext.EqualsIC("sys_views", select.GetTableName()))
                     {
                         values = GetViews(catalogCtx, schemaCtx, tableCtx, customViewColumns);
                     }
-                    else if (Util.EqualsIC("sys_tablesviews", select.GetTableName()))
+                    else if (ErrorContext.EqualsIC("sys_tablesviews", select.GetTableName()))
                     {
                         values = GetTablesViews(catalogCtx, schemaCtx, tableCtx);
                     }
-                    else if (Util.EqualsIC("sys_tablecolumns", select.GetTableName()))
+                    else if (ErrorContext.EqualsIC("sys_tablecolumns", select.GetTableName()))
                     {
                         String vIsKey = GetColumnValue(select, "IsKey", parameters);
-                        bool isKey = Util.ToBoolean(vIsKey, false);
+                        bool isKey = ErrorContext.ToBoolean(vIsKey, false);
                         // isKey selects mode 3, which reads GetColumnSet and keeps only key
                         // columns. Otherwise mode 1 reads GetColumns with pseudo columns enabled.
                         values = GetColumns(catalogCtx, schemaCtx, tableCtx, columnCtx, isKey ? 3 : 1, isPseudoColumn, customTableColumnColumns);
                     }
-                    else if (Util.EqualsIC("sys_viewcolumns", select.GetTableName()))
+                    else if (ErrorContext.EqualsIC("sys_viewcolumns", select.GetTableName()))
                     {
                         String vIsKey = GetColumnValue(select, "IsKey", parameters);
-                        bool isKey = Util.ToBoolean(vIsKey, false);
+                        bool isKey = ErrorContext.ToBoolean(vIsKey, false);
                         values = GetColumns(catalogCtx, schemaCtx, tableCtx, columnCtx, isKey ? 3 : 1, isPseudoColumn, customViewColumnColumns);
                     }
-                    else if (Util.EqualsIC("sys_indexes", select.GetTableName()))
+                    else if (ErrorContext.EqualsIC("sys_indexes", select.GetTableName()))
                     {
                         values = GetIndexes(catalogCtx, schemaCtx, tableCtx);
                     }
-                    else if (Util.EqualsIC("sys_procedures", select.GetTableName()))
+                    else if (ErrorContext.EqualsIC("sys_procedures", select.GetTableName()))
                     {
                         // Procedure listings re-read catalog and schema without qualifier removal,
                         // which overrides the values computed above for this branch only.
@@ -376,23 +376,23 @@ namespace GoogleSheets
                         // procedure keeps the raw name for the ApplyFilter step in GetProcedures
                         // and GetParameters. procedureCtx becomes the unwrapped name, or null when
                         // unwrapping succeeds.
-                        procedureCtx = Util.OneLevelUnwrap(procedure, ckWord) ? null : ckWord.ToString();
+                        procedureCtx = ErrorContext.OneLevelUnwrap(procedure, ckWord) ? null : ckWord.ToString();
                         values = GetProcedures(catalogCtx, schemaCtx, procedureCtx, typeCtx);
                     }
-                    else if (Util.EqualsIC("sys_procedureparameters", select.GetTableName()))
+                    else if (ErrorContext.EqualsIC("sys_procedureparameters", select.GetTableName()))
                     {
                         catalogCtx = GetColumnValue(select, "CatalogName", parameters);
                         schemaCtx = GetColumnValue(select, "SchemaName", parameters);
                         String procedureCtx = GetColumnValue(select, "ProcedureName", parameters);
                         String columnCtx2 = GetColumnValue(select, "ColumnName", parameters);
                         procedure = procedureCtx;
-                        procedureCtx = Util.OneLevelUnwrap(procedure, ckWord) ? null : ckWord.ToString();
+                        procedureCtx = ErrorContext.OneLevelUnwrap(procedure, ckWord) ? null : ckWord.ToString();
                         values = GetParameters(catalogCtx, schemaCtx, procedureCtx, columnCtx2);
                     }
-                    else if (Util.EqualsIC("sys_keycolumns", select.GetTableName()))
+                    else if (ErrorContext.EqualsIC("sys_keycolumns", select.GetTableName()))
                     {
                         String isForeignKeyCtx = GetColumnValue(select, "IsForeignKey", parameters);
-                        bool isForeignKey = Util.ToBoolean(isForeignKeyCtx, false);
+                        bool isForeignKey = ErrorContext.ToBoolean(isForeignKeyCtx, false);
                         // The import type decides what GetKeyColumns returns: 2 gives primary keys
                         // followed by foreign keys, 3 gives primary keys only, and 4 gives foreign
                         // keys only. IsForeignKey wins when both it and IsKey are true.
@@ -402,23 +402,23 @@ namespace GoogleSheets
                         else
                         {
                             String isKeyCtx = GetColumnValue(select, "IsKey", parameters);
-                            bool isKey = Util.ToBoolean(isKeyCtx, false);
+                            bool isKey = ErrorContext.ToBoolean(isKeyCtx, false);
                             if (isKey)
                                 importType = 3;
                         }
                         values = GetKeyColumns(catalogCtx, schemaCtx, tableCtx, columnCtx, importType, isPseudoColumn, null);
                     }
-                    else if (Util.EqualsIC("sys_foreignkeys", select.GetTableName()))
+                    else if (ErrorContext.EqualsIC("sys_foreignkeys", select.GetTableName()))
                     {
                         // 5 lists imported foreign keys. 6, chosen only by ForeignKeyType =
                         // 'FOREIGNKEY_TYPE_EXPORT' (case-insensitive), lists exported ones.
                         int importType = 5;
                         String fktypeCtx = GetColumnValue(select, "ForeignKeyType", parameters);
-                        if (Util.EqualsIC("FOREIGNKEY_TYPE_EXPORT", fktypeCtx))
+                        if (ErrorContext.EqualsIC("FOREIGNKEY_TYPE_EXPORT", fktypeCtx))
                             importType = 6;
                         values = GetForeignKeys(catalogCtx, schemaCtx, tableCtx, columnCtx, importType, isPseudoColumn, null);
                     }
-                    else if (Util.EqualsIC("sys_connection_props", select.GetTableName()) || Util.EqualsIC("sys_connection_properties", select.GetTableName()))
+                    else if (ErrorContext.EqualsIC("sys_connection_props", select.GetTableName()) || ErrorContext.EqualsIC("sys_connection_properties", select.GetTableName()))
                     {
                         PropertyMetadataSet properties = ProviderSettings.GetPropertyMetadata();
                         ExpressionList<string> names = connection.ListConnectionPropertyNames();
@@ -426,7 +426,7 @@ namespace GoogleSheets
                         for (int r = 0; r < properties.Count(); r++)
                         {
                             Item row = properties.GetRow(r);
-                            String name = Util.ToSafeString(row.GetEntry("PropertyName"));
+                            String name = ErrorContext.ToSafeString(row.GetEntry("PropertyName"));
                             // These three properties still appear as rows from the metadata set,
                             // but they never get a Value entry.
                             if (StringHelper.EqualsIgnoreCase(name, "RTK") || StringHelper.EqualsIgnoreCase(name, "OAuthClientId") || StringHelper.EqualsIgnoreCase(name, "OAuthClientSecret")) continue;
@@ -472,30 +472,30 @@ namespace GoogleSheets
 
                         values = properties.GetRows();
                     }
-                    else if (Util.EqualsIC("sys_sqlinfo", select.GetTableName()))
+                    else if (ErrorContext.EqualsIC("sys_sqlinfo", select.GetTableName()))
                     {
                         values = GetSQLInfo(select.GetCriteria(), connection);
                     }
-                    else if (Util.EqualsIC("sys_querystats", select.GetTableName()))
+                    else if (ErrorContext.EqualsIC("sys_querystats", select.GetTableName()))
                     {
                         String idCtx = GetColumnValue(select, "Id", parameters);
                         String connectIdCtx = GetColumnValue(select, "ConnectionId", parameters);
                         values = GetStatistics(connectIdCtx, idCtx);
                     }
-                    else if (Util.EqualsIC("sys_syncstatus", select.GetTableName()))
+                    else if (ErrorContext.EqualsIC("sys_syncstatus", select.GetTableName()))
                     {
                         String queryCtx = GetColumnValue(select, "Query", parameters);
                         values = GetSyncs(queryCtx);
                     }
-                    else if (Util.EqualsIC("sys_identity", select.GetTableName()))
+                    else if (ErrorContext.EqualsIC("sys_identity", select.GetTableName()))
                     {
                         values = GetIdentities();
                     }
-                    else if (Util.EqualsIC("sys_options", select.GetTableName()))
+                    else if (ErrorContext.EqualsIC("sys_options", select.GetTableName()))
                     {
                         values = GetOptions(select.GetCriteria());
                     }
-                    else if (Util.EqualsIC("sys_information", select.GetTableName()))
+                    else if (ErrorContext.EqualsIC("sys_information", select.GetTableName()))
                     {
                         values = GetInformation();
                     }
@@ -522,7 +522,7 @@ namespace GoogleSheets
             }
             catch (System.Exception e)
             {
-                throw new ApiException("GetSchemas", Util.GetMessage(e), e);
+                throw new ApiException("GetSchemas", ErrorContext.GetMessage(e), e);
             }
 
             ExpressionList<Item> results = new ExpressionList<Item>();
@@ -565,7 +565,7 @@ namespace GoogleSheets
             }
             catch (System.Exception e)
             {
-                throw new ApiException("GetCatalogs", Util.GetMessage(e), e);
+                throw new ApiException("GetCatalogs", ErrorContext.GetMessage(e), e);
             }
 
             ExpressionList<Item> results = new ExpressionList<Item>();
@@ -610,14 +610,14 @@ namespace GoogleSheets
             }
             catch (System.Exception e)
             {
-                throw new ApiException("", Util.GetMessage(e), e);
+                throw new ApiException("", ErrorContext.GetMessage(e), e);
             }
 
             // This branch runs when the query's value could not be passed through as-is. The raw
             // name is matched here on the returned list instead.
-            if (Util.OneLevelUnwrap(schema, null) && schema != null)
+            if (ErrorContext.OneLevelUnwrap(schema, null) && schema != null)
                 tables.ApplyFilter(5, schema, "SchemaName");
-            if (Util.OneLevelUnwrap(table, null) && table != null)
+            if (ErrorContext.OneLevelUnwrap(table, null) && table != null)
                 tables.ApplyFilter(5, table, "TableName");
 
             ExpressionList<Item> results = new ExpressionList<Item>();
@@ -695,21 +695,21 @@ namespace GoogleSheets
                     {
                         Item idResult = idResults.ItemAt(i);
                         Item row = ApiRequestFactory.CreateRow();
-                        row.AddEntry("Id", idResult.GetEntry(Util.IsEmpty(keyColumn) ? "Id" : keyColumn));
+                        row.AddEntry("Id", idResult.GetEntry(ErrorContext.IsEmpty(keyColumn) ? "Id" : keyColumn));
                         row.AddEntry("Batch", batchId);
                         row.AddEntry("Operation", queryType);
                         // A missing or unparsable Success value counts as a failure. A Message
                         // entry is only added when an error message exists.
-                        if (!Util.ToBoolean(idResult.GetEntry("Success"), false))
+                        if (!ErrorContext.ToBoolean(idResult.GetEntry("Success"), false))
                         {
                             String errorMessage = idResult.GetEntry("ErrorMessage");
                             String errorStatus = idResult.GetEntry("ErrorStatusCode");
-                            if (!Util.IsEmpty(errorMessage))
+                            if (!ErrorContext.IsEmpty(errorMessage))
                             {
                                 // The message combines status and text. For example, status "404"
                                 // and message "Not found" give "404:Not found". A message with no
                                 // status gives just "FAILED".
-                                String errorMsg = Util.IsEmpty(errorStatus) ? "FAILED" : errorStatus + ":" + errorMessage;
+                                String errorMsg = ErrorContext.IsEmpty(errorStatus) ? "FAILED" : errorStatus + ":" + errorMessage;
                                 row.AddEntry("Message", errorMsg);
                             }
                         }
@@ -739,7 +739,7 @@ namespace GoogleSheets
                         int errorMessageColumn = resultsMetadata.IndexOf("ErrorMessage", null);
                         // -1 means there is no key column, and the Id entry is then omitted from
                         // every row.
-                        int idColumn = Util.IsEmpty(keyColumn) ? -1 : resultsMetadata.IndexOf(keyColumn, null);
+                        int idColumn = ErrorContext.IsEmpty(keyColumn) ? -1 : resultsMetadata.IndexOf(keyColumn, null);
                         while (res.Next())
                         {
                             Item row = ApiRequestFactory.CreateRow();
@@ -751,9 +751,9 @@ namespace GoogleSheets
                             {
                                 String errorMessage = (string)res.GetValue(errorMessageColumn, 16);
                                 String errorStatus = (string)res.GetValue(errorStatusColumn, 16);
-                                if (!Util.IsEmpty(errorMessage))
+                                if (!ErrorContext.IsEmpty(errorMessage))
                                 {
-                                    String errorMsg = Util.IsEmpty(errorStatus) ? "FAILED" : errorStatus + ":" + errorMessage;
+                                    String errorMsg = ErrorContext.IsEmpty(errorStatus) ? "FAILED" : errorStatus + ":" + errorMessage;
                                     row.AddEntry("Message", errorMsg);
                                 }
                             }
@@ -790,9 +790,9 @@ namespace GoogleSheets
             IndexInfoList indexes = null;
             indexes = connection.GetIndexes(catalogName, schemaName, tableName);
 
-            if (Util.OneLevelUnwrap(schema, null) && schema != null)
+            if (ErrorContext.OneLevelUnwrap(schema, null) && schema != null)
                 indexes.ApplyFilter(5, schema, "SchemaName");
-            if (Util.OneLevelUnwrap(table, null) && table != null)
+            if (ErrorContext.OneLevelUnwrap(table, null) && table != null)
                 indexes.ApplyFilter(5, table, "TableName");
 
             ExpressionList<Item> results = new ExpressionList<Item>();
@@ -828,9 +828,9 @@ namespace GoogleSheets
         {
             TableInfoList tables = connection.GetViews(catalogName, schemaName, tableName);
 
-            if (Util.OneLevelUnwrap(schema, null) && schema != null)
+            if (ErrorContext.OneLevelUnwrap(schema, null) && schema != null)
                 tables.ApplyFilter(5, schema, "SchemaName");
-            if (Util.OneLevelUnwrap(table, null) && table != null)
+            if (ErrorContext.OneLevelUnwrap(table, null) && table != null)
                 tables.ApplyFilter(5, table, "TableName");
 
             ExpressionList<Item> results = new ExpressionList<Item>();
@@ -872,9 +872,9 @@ namespace GoogleSheets
             // The false argument is passed straight to the connection.
             TableInfoList tables = connection.GetTablesAndViews(catalogName, schemaName, tableName, false);
 
-            if (Util.OneLevelUnwrap(schema, null) && schema != null)
+            if (ErrorContext.OneLevelUnwrap(schema, null) && schema != null)
                 tables.ApplyFilter(5, schema, "SchemaName");
-            if (Util.OneLevelUnwrap(table, null) && table != null)
+            if (ErrorContext.OneLevelUnwrap(table, null) && table != null)
                 tables.ApplyFilter(5, table, "TableName");
 
             // Unlike GetTables, the sort setting here is read from the connection, and sorting
@@ -901,7 +901,7 @@ namespace GoogleSheets
                 // Only the type "TABLE" (case-insensitive) fills the custom table columns. Every
                 // other type, views included, fills the custom view columns and leaves the table
                 // ones null.
-                bool isTable = Util.EqualsIC("TABLE", tableInfo.GetTableType());
+                bool isTable = ErrorContext.EqualsIC("TABLE", tableInfo.GetTableType());
                 if (customTableColumns != null)
                 {
                     for (int i = 0; i < customTableColumns.GetCount(); i++)
@@ -973,11 +973,11 @@ namespace GoogleSheets
                 }
             }
 
-            if (Util.OneLevelUnwrap(schema, null) && schema != null)
+            if (ErrorContext.OneLevelUnwrap(schema, null) && schema != null)
                 columns.ApplyFilter(5, schema, "SchemaName");
-            if (Util.OneLevelUnwrap(table, null) && table != null)
+            if (ErrorContext.OneLevelUnwrap(table, null) && table != null)
                 columns.ApplyFilter(5, table, "TableName");
-            if (Util.OneLevelUnwrap(column, null) && column != null)
+            if (ErrorContext.OneLevelUnwrap(column, null) && column != null)
                 columns.ApplyFilter(5, column, "ColumnName");
 
             String pcs = connection.GetConnectionProperty("PseudoColumns");
@@ -991,7 +991,7 @@ namespace GoogleSheets
 
                 ColumnInfo columnInfo = columns.GetColumn(index);
 
-                bool isPseudoColumn = Util.ToBoolean(columnInfo.GetExtraInfo("IsPseudoColumn"), false);
+                bool isPseudoColumn = ErrorContext.ToBoolean(columnInfo.GetExtraInfo("IsPseudoColumn"), false);
                 // With includePseudoColumns, only pseudo columns are returned. Without it, a
                 // pseudo column is returned only if the PseudoColumns connection property lists it
                 // for this table.
@@ -1010,7 +1010,7 @@ namespace GoogleSheets
                 }
                 // On top of any pattern filter, a given columnName must match exactly, ignoring
                 // case.
-                if (columnName != null && !Util.EqualsIC(columnName, columns.GetColumnName(index)))
+                if (columnName != null && !ErrorContext.EqualsIC(columnName, columns.GetColumnName(index)))
                 {
                     continue;
                 }
@@ -1033,7 +1033,7 @@ namespace GoogleSheets
                     datatypeName = dataTypeExtension.GetDataTypeName(columnInfo);
                 }
 
-                if (Util.IsEmpty(datatypeName))
+                if (ErrorContext.IsEmpty(datatypeName))
                 {
                     datatypeName = DataTypeNames.GetName(datatype);
                 }
@@ -1059,7 +1059,7 @@ namespace GoogleSheets
                 {
                     row.AddEntry("PrimaryKeyName", columnInfo.GetExtraInfo("PrimaryKeyName"));
                 }
-                bool isArray = Util.ToBoolean(columnInfo.GetExtraInfo("IsArray"), false);
+                bool isArray = ErrorContext.ToBoolean(columnInfo.GetExtraInfo("IsArray"), false);
                 row.AddEntry("IsArray", isArray ? "true" : "false");
                 row.AddEntry("IsPseudoColumn", isPseudoColumn ? "true" : "false");
                 if (columnInfo.GetPrecision() > -1)
@@ -1195,12 +1195,12 @@ namespace GoogleSheets
         {
             ProcedureInfoList procedures = connection.GetProcedures(catalogName, schemaName, procedureName, false);
 
-            if (Util.OneLevelUnwrap(schema, null) && schema != null)
+            if (ErrorContext.OneLevelUnwrap(schema, null) && schema != null)
                 procedures.ApplyFilter(5, schema, "SchemaName");
-            if (Util.OneLevelUnwrap(procedure, null) && procedure != null)
+            if (ErrorContext.OneLevelUnwrap(procedure, null) && procedure != null)
                 procedures.ApplyFilter(5, procedure, "ProcedureName");
             // Procedure type is always filtered client-side, using the value as given.
-            if (!Util.IsEmpty(procedureType))
+            if (!ErrorContext.IsEmpty(procedureType))
                 procedures.ApplyFilter(5, procedureType, "ProcedureType");
 
             ExpressionList<Item> results = new ExpressionList<Item>();
@@ -1233,15 +1233,15 @@ namespace GoogleSheets
         {
             ParameterInfoList parms = connection.GetProcedureParameters(catalogName, schemaName, procedureName);
 
-            if (Util.OneLevelUnwrap(schema, null) && schema != null)
+            if (ErrorContext.OneLevelUnwrap(schema, null) && schema != null)
                 parms.ApplyFilter(5, schema, "SchemaName");
-            if (Util.OneLevelUnwrap(procedure, null) && procedure != null)
+            if (ErrorContext.OneLevelUnwrap(procedure, null) && procedure != null)
                 parms.ApplyFilter(5, procedure, "ProcedureName");
-            if (Util.OneLevelUnwrap(column, null) && column != null)
+            if (ErrorContext.OneLevelUnwrap(column, null) && column != null)
                 parms.ApplyFilter(5, column, "ColumnName");
             // A ColumnName taken from the criteria without qualifier removal is applied as a
             // second filter after the stripped one.
-            if (!Util.IsEmpty(columnName))
+            if (!ErrorContext.IsEmpty(columnName))
                 parms.ApplyFilter(5, columnName, "ColumnName");
 
             ExpressionList<Item> results = new ExpressionList<Item>();
@@ -1267,7 +1267,7 @@ namespace GoogleSheets
                 row.AddEntry("IsNullable", Convert.ToString(param.GetIsNullable()));
                 row.AddEntry("IsRequired", Convert.ToString(param.GetIsRequired()));
 
-                bool isArray = Util.ToBoolean(param.GetExtraInfo("IsArray"), false);
+                bool isArray = ErrorContext.ToBoolean(param.GetExtraInfo("IsArray"), false);
                 row.AddEntry("IsArray", isArray ? "true" : "false");
 
                 row.AddEntry("Description", param.GetDescription());
@@ -1297,7 +1297,7 @@ namespace GoogleSheets
             SqlReplicateStatement rep = null;
             // An empty Query value means no statement is parsed, and a null statement is passed to
             // Populate.
-            if (!Util.IsEmpty(query))
+            if (!ErrorContext.IsEmpty(query))
                 rep = SqlParser.Parse(query).GetReplicate();
 
             ReplicationStatus manager = ReplicationStatus.Get(connection, connection.GetHandle());
@@ -1874,14 +1874,14 @@ namespace GoogleSheets
                         String value = tokenizer.NextToken().Value;
                         if (!tokenizer.EOF())
                             throw new ApiException("ParseReference", MessageFormatter.Format("CustomizedSysTableOrViewColumns value is invalid.", new object[0]));
-                        if (!Util.IsEmpty(name) && !Util.IsEmpty(value))
+                        if (!ErrorContext.IsEmpty(name) && !ErrorContext.IsEmpty(value))
                             customCols.Add(new ExtraColumnSpec(name, value));
                     }
                     catch (System.Exception e)
                     {
                         // Every parse failure, including the trailing-token error above, is
                         // rethrown with its message.
-                        throw new ApiException("", Util.GetMessage(e), e);
+                        throw new ApiException("", ErrorContext.GetMessage(e), e);
                     }
                 }
             }
@@ -1932,7 +1932,7 @@ namespace GoogleSheets
                 row.AddEntry("IsKey", "true");
                 row.AddEntry("IsForeignKey", "false");
                 String primaryKeyName = key.GetExtraInfo("PrimaryKeyName");
-                if (!Util.IsEmpty(primaryKeyName))
+                if (!ErrorContext.IsEmpty(primaryKeyName))
                     row.AddEntry("PrimaryKeyName", primaryKeyName);
                 results.Add(row);
             }
@@ -1955,7 +1955,7 @@ namespace GoogleSheets
                     bool matches = false;
                     if (StringHelper.EqualsIgnoreCase(op, "LIKE"))
                     {
-                        matches = LikeMatcher.IsMatch(rowValue, Util.ToLikePattern(value));
+                        matches = LikeMatcher.IsMatch(rowValue, ErrorContext.ToLikePattern(value));
                     }
                     else if (op.Equals("="))
                     {
@@ -2219,10 +2219,10 @@ namespace GoogleSheets
             String result;
             // Configured names are trimmed, upper-cased and joined with commas, for example " left
             // , concat" gives "LEFT,CONCAT". An empty setting gives the default list.
-            if (!Util.IsEmpty(functions))
+            if (!ErrorContext.IsEmpty(functions))
             {
                 TextBuilder sb = new TextBuilder();
-                foreach (String function in Util.Split(functions, ','))
+                foreach (String function in ErrorContext.Split(functions, ','))
                 {
                     String name = function.Trim();
                     if (sb.GetLength() > 0)
@@ -2244,10 +2244,10 @@ namespace GoogleSheets
         {
             String result;
             // The same normalising as EnumStringFunctions, with a numeric default list.
-            if (!Util.IsEmpty(functions))
+            if (!ErrorContext.IsEmpty(functions))
             {
                 TextBuilder sb = new TextBuilder();
-                foreach (String function in Util.Split(functions, ','))
+                foreach (String function in ErrorContext.Split(functions, ','))
                 {
                     String name = function.Trim();
                     if (sb.GetLength() > 0)
@@ -2269,10 +2269,10 @@ namespace GoogleSheets
         {
             String result;
             // The same normalising, with a date and time default list.
-            if (!Util.IsEmpty(functions))
+            if (!ErrorContext.IsEmpty(functions))
             {
                 TextBuilder sb = new TextBuilder();
-                foreach (String function in Util.Split(functions, ','))
+                foreach (String function in ErrorContext.Split(functions, ','))
                 {
                     String name = function.Trim();
                     if (sb.GetLength() > 0)
@@ -2324,14 +2324,14 @@ namespace GoogleSheets
         {
             // An empty tableType falls back to the table's own type. The extra info IsUpdateable
             // wins if present. Otherwise views default to "false" and everything else to "true".
-            if (Util.IsEmpty(tableType))
+            if (ErrorContext.IsEmpty(tableType))
                 tableType = table.GetTableType();
             bool defaut;
-            if (Util.EqualsIC("VIEW", tableType))
+            if (ErrorContext.EqualsIC("VIEW", tableType))
                 defaut = false;
             else
                 defaut = true;
-            string result = Util.ToBoolean(table.GetExtraInfo("IsUpdateable"), defaut) ? "true" : "false";
+            string result = ErrorContext.ToBoolean(table.GetExtraInfo("IsUpdateable"), defaut) ? "true" : "false";
             return result;
         }
 
@@ -2503,7 +2503,7 @@ namespace GoogleSheets
             public bool HasSameName(ExtraColumnSpec obj)
             {
                 bool result;
-                if (Util.EqualsIC(this.OutputName, obj.OutputName))
+                if (ErrorContext.EqualsIC(this.OutputName, obj.OutputName))
                 {
                     result = true;
                 }

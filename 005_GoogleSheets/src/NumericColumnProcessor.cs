@@ -29,10 +29,10 @@ namespace GoogleSheets
 			foreach (string key in this.textColumns)
 			{
 				string value = a.Hr(key);
-				if (!Util.fY(value))
+				if (!ErrorContext.fY(value))
 				{
 					// Every "%" in the value is replaced with nothing, wherever it appears.
-					a.YT(key, Util.aS(value, "%", ""));
+					a.YT(key, ErrorContext.aS(value, "%", ""));
 				}
 			}
 		}

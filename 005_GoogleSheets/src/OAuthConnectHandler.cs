@@ -19,7 +19,7 @@ namespace GoogleSheets
 
 			// A scope is copied into the token set only when the request supplies a non-empty one;
 			// otherwise the token set keeps whatever scope it already had.
-			if (!Util.fY(a.HY("scope")))
+			if (!ErrorContext.fY(a.HY("scope")))
 			{
 				this.tokens.ay().p("scope", a.HY("scope"));
 			}
@@ -33,7 +33,7 @@ namespace GoogleSheets
 			{
 				// Only an AuthMode equal to "WEB" selects mode 0; an empty or any other value
 				// falls through to mode 1.
-				if (!Util.fY(authMode) && Util.YP(authMode, "WEB"))
+				if (!ErrorContext.fY(authMode) && ErrorContext.YP(authMode, "WEB"))
 				{
 					OAuthFlowRunner.F(this.tokens, a, true, 0);
 				}

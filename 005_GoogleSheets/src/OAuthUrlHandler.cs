@@ -19,7 +19,7 @@ namespace GoogleSheets
 			// so both steps send matching settings.
 			var strtokenset = IOAuthSettings.ah(c);
 
-			if (!Util.fY(c.HY("scope")))
+			if (!ErrorContext.fY(c.HY("scope")))
 			{
 				strtokenset.ay().p("scope", c.HY("scope"));
 			}

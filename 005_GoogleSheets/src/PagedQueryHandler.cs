@@ -36,7 +36,7 @@ namespace GoogleSheets
 
             // On a continuation request, rowCount starts above pageSize, so every record is
             // written straight away and no header is built.
-            if (!Util.fY(a.HY("rows@next")))
+            if (!ErrorContext.fY(a.HY("rows@next")))
             {
                 rowCount = pageSize + 1;
                 a.UU(this.CreateHandler(), a.lG(), this, null);
@@ -116,7 +116,7 @@ namespace GoogleSheets
                 {
                     // The paging marker is a field, not a data column, so it is never written as a
                     // column.
-                    if (!Util.YP(k, "rows@next"))
+                    if (!ErrorContext.YP(k, "rows@next"))
                     {
                         ConnectionHelpers.WriteColumnInfo(this.context, new EvdeFen.Sql.ColumnInfo(count++, this.tableName, this.tableName, k, k, ColumnFactory.X(header.GetTypeName(k)), header.GetLength(k)));
                     }

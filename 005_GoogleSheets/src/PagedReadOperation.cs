@@ -28,9 +28,9 @@ namespace GoogleSheets {
 			nextPageToken=dbf.Hr("rows@next");
 			pageProvider=(PageProvider)(object)context.Hb("PageProvider");
 			// Page size defaults to 500 when unset or unparsable.
-			defaultPageSize=pageSize=Util.YD(dbf.Hr("PageSize"),500);
+			defaultPageSize=pageSize=ErrorContext.YD(dbf.Hr("PageSize"),500);
 			// Client paging needs both the connection setting and subclass support.
-			clientSidePaging=Util.Ys(dbf.Hr("UseClientSidePaging"),false)&&SupportsClientPaging();
+			clientSidePaging=ErrorContext.Ys(dbf.Hr("UseClientSidePaging"),false)&&SupportsClientPaging();
 		}
 		public virtual void Send() {
 			GetSpreadsheetId();
@@ -42,9 +42,9 @@ namespace GoogleSheets {
 			if(clientSidePaging) {
 				// With client paging and no next token, the next page is served from the page
 				// provider and no request is sent.
-				if(Util.fY(nextPageToken)) {
+				if(ErrorContext.fY(nextPageToken)) {
 					((PagingHelper)(object)pageProvider).v(pageSize);
-					((PagingHelper)(object)pageProvider).n(Util.YD(currentOffset,0));
+					((PagingHelper)(object)pageProvider).n(ErrorContext.YD(currentOffset,0));
 					pageProvider.aT("foo");
 					sendRequest=false;
 					return;
@@ -53,10 +53,10 @@ namespace GoogleSheets {
 							0
 						};
 				// Token is decoded from position 0 into the offset used by the statement below.
-				currentOffset=Util.fP(PagingHelper.O(nextPageToken,position));
+				currentOffset=ErrorContext.fP(PagingHelper.O(nextPageToken,position));
 			} else {
 				// Offset falls back to the previous one and then to "0".
-				currentOffset=Util.YI(nextPageToken,Util.YI(currentOffset,"0"));
+				currentOffset=ErrorContext.YI(nextPageToken,ErrorContext.YI(currentOffset,"0"));
 			}
 			if(((OperationContext)this).d!=null) {
 				((OperationContext)this).d.SetScanDepth(defaultPageSize);
@@ -68,12 +68,12 @@ namespace GoogleSheets {
 			// request is sent.
 			for(int index=0;index<dbg.A();index+=1) {
 				EvdeFen.Sql.ColumnInfo column=dbg.W(index);
-				if(!Util.fY(column.GetExtraInfo("other:aggregate"))) {
+				if(!ErrorContext.fY(column.GetExtraInfo("other:aggregate"))) {
 					string aggregatePath=N+column.GetExtraInfo("other:aggregate");
 					base.s.B(column.GetColumnName(),aggregatePath);
 				}
 				string delimitedPath=column.GetExtraInfo("other:delimitedxpath");
-				if(!Util.fY(delimitedPath)) {
+				if(!ErrorContext.fY(delimitedPath)) {
 					base.s.R(column.GetColumnName(),delimitedPath);
 				}
 				OnColumn(column);
@@ -84,7 +84,7 @@ namespace GoogleSheets {
 					FilterEntry filter=((OperationContext)this).d.GetConditions().m((string)keys.HQ());
 					// Filters on mirror columns are copied into request settings under the
 					// lowercase column name.
-					if(filter.GetColumnInfo()!=null&&Util.Ys(filter.GetColumnInfo().GetExtraInfo("other:mirror"),false)) {
+					if(filter.GetColumnInfo()!=null&&ErrorContext.Ys(filter.GetColumnInfo().GetExtraInfo("other:mirror"),false)) {
 						dbf.YT(filter.GetColumnInfo().GetColumnName().ToLower(),filter.GetValue());
 					}
 				}

@@ -8,13 +8,13 @@ namespace GoogleSheets
         public override void Initialize(IRequestContext a)
         {
             // The key column defaults to "Id" when KeyAttr is not set.
-            string text = Util.YI(a.HY("KeyAttr"), "Id");
+            string text = ErrorContext.YI(a.HY("KeyAttr"), "Id");
             this.keyAttribute = text;
             this.urlParam = a.HY("UrlParam");
             this.rowCount = 0;
-            this.pageSize = Util.YD(a.HY(PageSizeKey), -1);
+            this.pageSize = ErrorContext.YD(a.HY(PageSizeKey), -1);
             // A single-row request starts with isPaged false.
-            this.isPaged = !Util.Ys(a.HY("isSingleRow"), false);
+            this.isPaged = !ErrorContext.Ys(a.HY("isSingleRow"), false);
         }
 
         public override void OnRow(Item a)
@@ -34,7 +34,7 @@ namespace GoogleSheets
         {
             string text = a.HY("url");
             // An empty key means no row was seen, so the page URL is left unchanged.
-            bool flag = !Util.fY(this.keyValue);
+            bool flag = !ErrorContext.fY(this.keyValue);
             if (flag)
             {
                 string str = "&" + this.urlParam + "=";

@@ -28,15 +28,15 @@ namespace GoogleSheets {
 				Item[] rows;
 				try {
 					// An empty source table name gives null rows rather than a lookup.
-					rows=Util.fY(tableName)?null:tableSource.p(tableName);
+					rows=ErrorContext.fY(tableName)?null:tableSource.p(tableName);
 				} catch(Exception ex) {
-					throw new ParameterMissingException(Util.ar(ex));
+					throw new ParameterMissingException(ErrorContext.ar(ex));
 				}
 				HandleRows(rows);
 			} else {
 				BuildRows();
 			}
-			if(!Util.fY(dbh)) {
+			if(!ErrorContext.fY(dbh)) {
 				s.bJ(dbh);
 				s.F(N);
 				s.L(J);

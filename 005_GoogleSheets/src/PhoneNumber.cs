@@ -18,7 +18,7 @@ namespace GoogleSheets
 		public string ToXml()
 		{
 			string result;
-			bool flag = Util.IsNullOrEmpty(this.number);
+			bool flag = ErrorContext.IsNullOrEmpty(this.number);
 			if (flag)
 			{
 				result = "";
@@ -35,7 +35,7 @@ namespace GoogleSheets
 						"' ",
 						this.primary ? "primary='true'" : "",
 						">",
-						Util.EscapeXml(this.number),
+						ErrorContext.EscapeXml(this.number),
 						"</gd:phoneNumber>"
 					});
 				}
@@ -48,7 +48,7 @@ namespace GoogleSheets
 						"' ",
 						this.primary ? "primary='true'" : "",
 						">",
-						Util.EscapeXml(this.number),
+						ErrorContext.EscapeXml(this.number),
 						"</gd:phoneNumber>"
 					});
 				}

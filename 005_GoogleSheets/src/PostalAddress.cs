@@ -33,7 +33,7 @@ namespace GoogleSheets
 		public string ToXml()
 		{
 			string result;
-			bool flag = Util.IsNullOrEmpty(this.formattedAddress);
+			bool flag = ErrorContext.IsNullOrEmpty(this.formattedAddress);
 			if (flag)
 			{
 				result = "";
@@ -50,7 +50,7 @@ namespace GoogleSheets
 						"' ",
 						this.primary ? "primary='true'" : "",
 						"><gd:formattedAddress>",
-						Util.EscapeXml(this.formattedAddress),
+						ErrorContext.EscapeXml(this.formattedAddress),
 						"</gd:formattedAddress></gd:structuredPostalAddress>"
 					});
 				}
@@ -63,7 +63,7 @@ namespace GoogleSheets
 						"' ",
 						this.primary ? "primary='true'" : "",
 						"><gd:formattedAddress>",
-						Util.EscapeXml(this.formattedAddress),
+						ErrorContext.EscapeXml(this.formattedAddress),
 						"</gd:formattedAddress></gd:structuredPostalAddress>"
 					});
 				}

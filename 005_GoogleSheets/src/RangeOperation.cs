@@ -26,7 +26,7 @@ namespace GoogleSheets {
     public void Execute(IRequestContext xml) {
       // setup
       
-      if (Util.s()) Util.OU(xml, null);
+      if (ErrorContext.s()) ErrorContext.OU(xml, null);
       agt = xml;
       string connName = GetAuthToken(xml, GoogleSheetsBase.ServiceName);
 
@@ -37,18 +37,18 @@ namespace GoogleSheets {
       int firstRow       = 1;
       int firstCell       = 1;
       bool rowCellFlag    = false;
-      ShowFormula     = Util.Ys(xml.HY("showformula"), false);
+      ShowFormula     = ErrorContext.Ys(xml.HY("showformula"), false);
 
       // minrow or maxrow takes priority over range; once either is given the range input is
       // ignored. LastColumn is not set here, so the row query relies on HasRowFilter being set
       // later to widen it from the cells received.
-      if (!Util.fY(maxRow) || !Util.fY(minRow)) {
+      if (!ErrorContext.fY(maxRow) || !ErrorContext.fY(minRow)) {
         // do a row query
         rowCellFlag = true;
-        firstRow = Util.YD(minRow, 1);
-        LastRow = Util.YD(maxRow, -1);
+        firstRow = ErrorContext.YD(minRow, 1);
+        LastRow = ErrorContext.YD(maxRow, -1);
       } else {
-        if (!Util.fY(range)) {
+        if (!ErrorContext.fY(range)) {
           // range was specified
           if (range.IndexOf(':') > -1) {
             // they are specifying the ends
@@ -91,13 +91,13 @@ namespace GoogleSheets {
       // first step of command logic: determine the cell range we need to get
       // 1. Cells feed URL
       //  Output = cellsfeed url
-      bool isCellsFeedSpecified = !Util.fY(cellsFeed);
+      bool isCellsFeedSpecified = !ErrorContext.fY(cellsFeed);
       if (isCellsFeedSpecified) {
         Out = cellsFeed;
       } else {
         // 2. Worksheet ID
         //  Output = cellsfeed url from the id
-        bool isWorkSheetIdSpecified = !Util.fY(id);
+        bool isWorkSheetIdSpecified = !ErrorContext.fY(id);
         if (isWorkSheetIdSpecified) {
           // A worksheet id is turned into its cells feed by swapping the path segment, so the id
           // must contain "/worksheets/" for the resulting URL to point at cells.
@@ -105,12 +105,12 @@ namespace GoogleSheets {
         } else {
           // 3. Spreadsheet Name & SheetName OR SheetName & Feedlink
           //  Output = cellsfeed url from id obtained from the name and sheetname
-          bool isCellGetWhole = Util.fY(sheetName) || (Util.fY(name) && Util.fY(feedLink));
+          bool isCellGetWhole = ErrorContext.fY(sheetName) || (ErrorContext.fY(name) && ErrorContext.fY(feedLink));
           if (isCellGetWhole) {
             throw ApiErrorFactory.Create("GetRangeException", "You must specify (a) Id, (b) sheetname and name,  or (c) sheetname and feedlink.");
           } else {
             Out = LoadWorksheetInfo(xml, connName);
-            bool isGetSheetFeedLinkFailed = Util.fY(Out);
+            bool isGetSheetFeedLinkFailed = ErrorContext.fY(Out);
             if (isGetSheetFeedLinkFailed)
               throw ApiErrorFactory.Create("GetRangeException", "The specified spreadsheet or worksheet cannot be found.");
           }
@@ -121,13 +121,13 @@ namespace GoogleSheets {
         // A requested maxrow above the worksheet's row count is cut to that count. RowCount is
         // compared here after the feed is resolved, since it is set while the worksheet is looked
         // up.
-        if (!Util.fY(RowCount) && Util.YD(maxRow, 0) > Util.YD(RowCount, 0)) {
+        if (!ErrorContext.fY(RowCount) && ErrorContext.YD(maxRow, 0) > ErrorContext.YD(RowCount, 0)) {
           maxRow = RowCount;
-          LastRow = Util.YD(maxRow, -1);
+          LastRow = ErrorContext.YD(maxRow, -1);
         }
 
-        bool isMinRowSpecified  = !Util.fY(minRow);
-        bool isMaxRowSpecified  = !Util.fY(maxRow);
+        bool isMinRowSpecified  = !ErrorContext.fY(minRow);
+        bool isMaxRowSpecified  = !ErrorContext.fY(maxRow);
         if (isMinRowSpecified && isMaxRowSpecified) {
           Out = Out + "?min-row=" + minRow + "&max-row=" + maxRow;
         } else {
@@ -143,8 +143,8 @@ namespace GoogleSheets {
         // cells as they arrive.
         HasRowFilter = true;
       } else {
-        if (!Util.fY(range)) {
-          Out = Out + "?range=" + Util.fV(range);
+        if (!ErrorContext.fY(range)) {
+          Out = Out + "?range=" + ErrorContext.fV(range);
         }
       }
 
@@ -163,7 +163,7 @@ namespace GoogleSheets {
       try {
         xmlResponse = SendRequestWithProgress(GoogleServiceBase.GetAction, null, connName, Out, "3.0", this);
       } catch (ApiException ex) {
-        if (!Util.fY(xmlResponse))
+        if (!ErrorContext.fY(xmlResponse))
         {
           // When the response text is already present it is passed on in place of the exception,
           // so the caller sees the server's reply.
@@ -208,8 +208,8 @@ namespace GoogleSheets {
       
         if (HasRowFilter) {
           // needs to be set if we're doing a sheet query
-          int nRowNum = Util.PM(rowNum);
-          int nColNum = Util.PM(colNum);
+          int nRowNum = ErrorContext.PM(rowNum);
+          int nColNum = ErrorContext.PM(colNum);
           LastRow = (nRowNum > LastRow) ? nRowNum : LastRow;
           LastColumn = (nColNum > LastColumn) ? nColNum : LastColumn;
         }
@@ -219,7 +219,7 @@ namespace GoogleSheets {
         
         // The formula is taken only when showformula is on and an input value exists. When
         // showformula is on and the cell has no input value, the value stays empty.
-        if (!Util.fY(xmlTag.Hr("gs:cell@inputValue")) && ShowFormula) {
+        if (!ErrorContext.fY(xmlTag.Hr("gs:cell@inputValue")) && ShowFormula) {
           // note: check the showFormula - because if this is false
           // we want it to fall through to the numeric or text cell value
           cellValue = xmlTag.Hr("gs:cell@inputValue");

@@ -23,7 +23,7 @@ namespace GoogleSheets
       public void Execute(IRequestContext a)
         {
             Item oTracker = ApiRequestFactory.K();
-            Util.az(a.lG(), oTracker, false);
+            ErrorContext.az(a.lG(), oTracker, false);
             oTracker.YT("FromRecordsAffected", "true");
             // Passing this as the listener makes the inner operation call AddRecord for each row.
             a.xV(this.innerOperation, oTracker, this);

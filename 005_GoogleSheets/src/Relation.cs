@@ -17,7 +17,7 @@ namespace GoogleSheets
 		public string ToXml()
 		{
 			string result;
-			bool flag = Util.IsNullOrEmpty(this.name);
+			bool flag = ErrorContext.IsNullOrEmpty(this.name);
 			if (flag)
 			{
 				result = "";
@@ -32,7 +32,7 @@ namespace GoogleSheets
 						"<gContact:relation label='",
 						System.Security.SecurityElement.Escape(this.relationType.GetValue()),
 						"'>",
-						Util.EscapeXml(this.name),
+						ErrorContext.EscapeXml(this.name),
 						"</gContact:relation>"
 					});
 				}
@@ -43,7 +43,7 @@ namespace GoogleSheets
 						"<gContact:relation rel='",
 						this.relationType.GetLabel(),
 						"'>",
-						Util.EscapeXml(this.name),
+						ErrorContext.EscapeXml(this.name),
 						"</gContact:relation>"
 					});
 				}

@@ -10,7 +10,7 @@ namespace GoogleSheets {
 		public void Execute(IRequestContext context) 	{ //main 
 			this.oEContext = context;
 			Item request = context.lo();
-			Util.az(context.lG(), request, false);
+			ErrorContext.az(context.lG(), request, false);
 
             // The sheet is looked up in the destination spreadsheet, because this is called after
             // a copy.

@@ -40,7 +40,7 @@ namespace GoogleSheets
 
         public void Execute(IRequestContext context)
         {
-            if (Util.s()) Util.OU(context, null);
+            if (ErrorContext.s()) ErrorContext.OU(context, null);
             Config = context;
 
             // Get the access token
@@ -55,20 +55,20 @@ namespace GoogleSheets
             string name = context.HY("name");
 
             // Work out the operation's feed url
-            if (!Util.fY(feedLink))
+            if (!ErrorContext.fY(feedLink))
             {
                 feedUrl = feedLink;
             }
-            else if (!Util.fY(spreadsheetId))
+            else if (!ErrorContext.fY(spreadsheetId))
             {
                 feedUrl = GoogleSheetsBase.FeedsBaseUrl + @"worksheets/" + StringHelper.SubstringFrom(spreadsheetId, spreadsheetId.LastIndexOf("/") + 1) + @"/private/full";
             }
             else
             {
-                if (!Util.fY(name))
+                if (!ErrorContext.fY(name))
                 {
                     feedUrl = FindContentSource(context, token);
-                    if (Util.fY(feedUrl))
+                    if (ErrorContext.fY(feedUrl))
                         throw ApiErrorFactory.Create("RenameWorksheetException", "The specified spreadsheet or worksheet cannot be found.");
                 }
                 else
@@ -98,7 +98,7 @@ namespace GoogleSheets
                     break;
                 }
             }
-            if (Util.fY(editLink))
+            if (ErrorContext.fY(editLink))
             {
                 throw ApiErrorFactory.Create("RenameWorksheetException",
                     "Sheet cannot be renamed: No sheet with name {0} can be found.", oldName);

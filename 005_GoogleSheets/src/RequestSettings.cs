@@ -117,31 +117,31 @@ namespace GoogleSheets
 		/// </summary>
 		public void LoadSettings(Item c)
 		{
-			if (Util.fY(this.requestType) && !Util.fY(c.Hr("requesttype")))
+			if (ErrorContext.fY(this.requestType) && !ErrorContext.fY(c.Hr("requesttype")))
 			{
 				this.requestType = c.Hr("requesttype");
 			}
 
-			if (Util.fY(this.postData) && !Util.fY(c.Hr("postdata")))
+			if (ErrorContext.fY(this.postData) && !ErrorContext.fY(c.Hr("postdata")))
 			{
 				this.postData = c.Hr("postdata");
 			}
 
-			if (Util.fY(this.baseUrl) && !Util.fY(c.Hr("baseurl")))
+			if (ErrorContext.fY(this.baseUrl) && !ErrorContext.fY(c.Hr("baseurl")))
 			{
 				this.baseUrl = c.Hr("baseurl");
 			}
 
-			if (Util.fY(this.age) && !Util.fY(c.Hr("url")))
+			if (ErrorContext.fY(this.age) && !ErrorContext.fY(c.Hr("url")))
 			{
 				this.age = c.Hr("url");
 			}
 
 			// Once true, this flag is never read again; a stored false lets a later call reread
 			// it.
-			if (!this.useTransformSink && !Util.fY(c.Hr("usetransformsink")))
+			if (!this.useTransformSink && !ErrorContext.fY(c.Hr("usetransformsink")))
 			{
-				this.useTransformSink = Util.Ys(c.Hr("usetransformsink"), false);
+				this.useTransformSink = ErrorContext.Ys(c.Hr("usetransformsink"), false);
 			}
 
 			if (this.repeatElements.GetCount() == 0)

@@ -81,7 +81,7 @@ internal class RssDataQuery
                 nodeUri = GetNodeUri(child);
                 nodePrefix = GetNodePrefix(child);
                 localName = GetNodeLocalName(child);
-                if (!Util.fY(nodeUri) && Util.fY(nodePrefix))
+                if (!ErrorContext.fY(nodeUri) && ErrorContext.fY(nodePrefix))
                 {
                     // Registering the namespace before matching lets later lookups address these
                     // nodes through the synthetic prefix.
@@ -126,7 +126,7 @@ internal class RssDataQuery
                         nodePrefix = GetNodePrefix(child);
                         // Only when no exact match exists are names under a synthetic namespace
                         // compared without their prefix.
-                        if (!stepFound && !Util.fY(nodeUri) && nodePrefix.Equals(namespaceBase + nodeUri))
+                        if (!stepFound && !ErrorContext.fY(nodeUri) && nodePrefix.Equals(namespaceBase + nodeUri))
                         {
                             localName = StringHelper.SubstringFrom(localName, localName.IndexOf(':') + 1);
                         }
@@ -196,14 +196,14 @@ internal class RssDataQuery
             {
                 String nodeUri = GetNodeUri(child);
                 String nodePrefix = GetNodePrefix(child);
-                if (!Util.fY(nodeUri) && Util.fY(nodePrefix))
+                if (!ErrorContext.fY(nodeUri) && ErrorContext.fY(nodePrefix))
                 {
                     ApplySetting("CustomNamespace=" + nodeUri + ":" + namespaceBase + nodeUri);
                 }
                 String localName = GetNodeLocalName(child);
                 // A name that does not match is skipped before counting, so indexes stay
                 // contiguous among matching siblings.
-                if (!Util.fY(name) && !StringHelper.EqualsIgnoreCase(name, localName))
+                if (!ErrorContext.fY(name) && !StringHelper.EqualsIgnoreCase(name, localName))
                 {
                     continue;
                 }
@@ -353,7 +353,7 @@ internal class RssDataQuery
                     else
                     {
                         // A leaf record with no children stores its own text under its own name.
-                        if (!Util.fY(GetCurrentText()))
+                        if (!ErrorContext.fY(GetCurrentText()))
                         {
                             record.p(GetCurrentContent(), GetCurrentText());
                         }
@@ -395,7 +395,7 @@ internal class RssDataQuery
     private void CollectChildValues(ObjectList paths, String parentName, String[] attributes, ObjectMap record)
     {
         String prefix = "";
-        if (!Util.fY(parentName))
+        if (!ErrorContext.fY(parentName))
         {
             prefix = parentName + "_";
         }
@@ -463,7 +463,7 @@ internal class RssDataQuery
         {
             int at = expression.IndexOf('@');
             expression = StringHelper.SubstringFrom(expression, at + 1);
-            String[] parts = Util.KK(expression, ':');
+            String[] parts = ErrorContext.KK(expression, ':');
             if (parts.Length > 1)
             {
                 namespacePrefix = parts[0];
@@ -493,7 +493,7 @@ internal class RssDataQuery
                     if (!raw && Source != null)
                     {
                         attributeName = MapAttributeName(Source, attributeName);
-                        if (!Util.fY(Source.aS("attrname", position)))
+                        if (!ErrorContext.fY(Source.aS("attrname", position)))
                         {
                             attributeName = Source.aS("attrname", position);
                         }
@@ -504,7 +504,7 @@ internal class RssDataQuery
                     }
                     if (raw)
                     {
-                        attributeName = Util.fl(attributeName);
+                        attributeName = ErrorContext.fl(attributeName);
                         // Raw values are stored as name="value" text.
                         value = attributeName + "=\"" + value + "\"";
                     }
@@ -548,7 +548,7 @@ internal class RssDataQuery
                 // The attribute step is removed so that only the element part of the expression is
                 // expanded.
                 relativePath = StringHelper.Substring(relativePath, 0, relativePath.LastIndexOf('/'));
-                String[] parts = Util.KK(attributeName, ':');
+                String[] parts = ErrorContext.KK(attributeName, ':');
                 if (parts.Length > 1)
                 {
                     namespacePrefix = parts[0];
@@ -588,7 +588,7 @@ internal class RssDataQuery
                     renamed = true;
                 }
                 String configuredName = Source.aS("attrname", position);
-                if (!Util.fY(configuredName))
+                if (!ErrorContext.fY(configuredName))
                 {
                     mappedName = configuredName;
                     renamed = true;
@@ -609,7 +609,7 @@ internal class RssDataQuery
                             found = true;
                             if (raw)
                             {
-                                attributeName = Util.fl(attributeName);
+                                attributeName = ErrorContext.fl(attributeName);
                                 value = attributeName + "=\"" + value + "\"";
                             }
                             break;
@@ -629,7 +629,7 @@ internal class RssDataQuery
                     }
                 }
                 // Without a rename the key is the expression minus its leading "@" or "/" marker.
-                key = Util.fl(TrimLeadingMarker(expression));
+                key = ErrorContext.fl(TrimLeadingMarker(expression));
                 if (renamed)
                 {
                     key = mappedName;
@@ -670,7 +670,7 @@ internal class RssDataQuery
     /// </summary>
     public void ApplySetting(String setting)
     {
-        String[] pair = Util.KK(setting, '=');
+        String[] pair = ErrorContext.KK(setting, '=');
         if (pair.Length != 2)
         {
             // Text with no "=" or more than one yields a pair count other than 2 and is rejected.
@@ -754,9 +754,9 @@ internal class RssDataQuery
         }
         else
         {
-            if (!Util.fY(attribute))
+            if (!ErrorContext.fY(attribute))
             {
-                String[] parts = Util.KK(attribute, ':');
+                String[] parts = ErrorContext.KK(attribute, ':');
                 if (parts.Length > 1)
                 {
                     namespacePrefix = parts[0];
@@ -778,7 +778,7 @@ internal class RssDataQuery
                 return value;
             }
             SetCurrentPath(path);
-            if (Util.fY(attribute))
+            if (ErrorContext.fY(attribute))
             {
                 value = GetCurrentText();
             }
@@ -801,7 +801,7 @@ internal class RssDataQuery
             while (keys.HS())
             {
                 String key = (String)keys.HQ();
-                if (!Util.fY(attribute))
+                if (!ErrorContext.fY(attribute))
                 {
                     if (key.Equals(attribute) || key.Equals(TrimLeadingMarker(attribute)))
                     {
@@ -830,10 +830,10 @@ internal class RssDataQuery
             return name;
         }
         String mapped = "";
-        String[] segments = Util.KK(name, '_');
+        String[] segments = ErrorContext.KK(name, '_');
         for (int segment = 0; segment < segments.Length; segment++)
         {
-            String[] parts = Util.KK(segments[segment], ':');
+            String[] parts = ErrorContext.KK(segments[segment], ':');
             if (segment > 0)
             {
                 mapped += "_";
@@ -891,7 +891,7 @@ internal class RssDataQuery
         {
             return;
         }
-        if (!Util.fY(attribute))
+        if (!ErrorContext.fY(attribute))
         {
             attributePaths = new String[1];
             if (!attribute.StartsWith("@"))
@@ -937,7 +937,7 @@ internal class RssDataQuery
                         }
                         if (matched)
                         {
-                            if (Util.fY(attribute))
+                            if (ErrorContext.fY(attribute))
                             {
                                 // The record's source path, stored under "rss:title", locates its
                                 // node.
@@ -974,7 +974,7 @@ internal class RssDataQuery
                 for (int index = 0 ; index < matches.R(); index++)
                 {
                     SetCurrentPath((String)matches.I(index));
-                    if (Util.fY(attribute))
+                    if (ErrorContext.fY(attribute))
                     {
                         Source.ar(name + "#", GetCurrentText());
                     }
@@ -1073,7 +1073,7 @@ internal class RssDataQuery
     }
     public virtual bool HasXPath(String path)
     {
-        bool result = Util.Ys(((FeedCacheSettings)Cache).ow("HasXPath=" + path), false);
+        bool result = ErrorContext.Ys(((FeedCacheSettings)Cache).ow("HasXPath=" + path), false);
         return result;
     }
     public virtual String GetCurrentName()

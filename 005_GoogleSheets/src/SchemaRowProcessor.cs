@@ -31,17 +31,17 @@ namespace GoogleSheets
 		{
 			this.registry = new ColumnTypeRegistry();
 			// PercentageToDecimal lets values with a trailing symbol be read as numbers.
-			this.registry.SetAllowTrailing(Util.Ys(a.HY("PercentageToDecimal"), false));
-			this.rowScanDepth = Util.YD(a.HY("RowScanDepth"), 100);
+			this.registry.SetAllowTrailing(ErrorContext.Ys(a.HY("PercentageToDecimal"), false));
+			this.rowScanDepth = ErrorContext.YD(a.HY("RowScanDepth"), 100);
 			this.rowsScanned = 0;
 			this.tableName = a.HY("TableName");
-			this.useSimpleNames = Util.Ys(a.HY("UseSimpleNames"), false);
-			this.primaryKey = Util.YI(a.HY("PrimaryKey"), "");
+			this.useSimpleNames = ErrorContext.Ys(a.HY("UseSimpleNames"), false);
+			this.primaryKey = ErrorContext.YI(a.HY("PrimaryKey"), "");
 			this.typeDetectionScheme = a.HY("TypeDetectionScheme");
 			this.ordinalToName = new KeyIndexMap<int, string>();
 			this.nameToOrdinal = new KeyIndexMap<string, int>();
 			string d = a.HY("culture");
-			if (!Util.fY(d))
+			if (!ErrorContext.fY(d))
 			{
 				this.registry.SetCulture(d);
 			}
@@ -57,7 +57,7 @@ namespace GoogleSheets
 			int e;
 			foreach (string s in a.HP())
 			{
-				if (a.Ha().ContainsKey(s) && !Util.fY(s))
+				if (a.Ha().ContainsKey(s) && !ErrorContext.fY(s))
 				{
 					e = (int)a.Ha()[s];
 					this.nameToOrdinal.R(s, e);
@@ -84,7 +84,7 @@ namespace GoogleSheets
 			}
 
 			// A configured primary key is always written first, as a string with ordinal 1.
-			if (!Util.fY(this.primaryKey))
+			if (!ErrorContext.fY(this.primaryKey))
 			{
 				TypeInferrer typeResult = new TypeInferrer(this.primaryKey);
 				typeResult.SetTypeFromName("string");
@@ -98,7 +98,7 @@ namespace GoogleSheets
 					string str = this.ordinalToName.m(nIndex);
 					// Empty ordinals are skipped; the paging marker and the key were already
 					// handled.
-					if (!Util.YP(str, "rows@next") && !Util.YP(str, this.primaryKey) && str != null)
+					if (!ErrorContext.YP(str, "rows@next") && !ErrorContext.YP(str, this.primaryKey) && str != null)
 					{
 						WriteColumn(a, this.registry.GetColumns().m(str), nIndex);
 					}
@@ -106,11 +106,11 @@ namespace GoogleSheets
 			}
 			else
 			{
-				string[] parent = Util.aw(this.registry.GetColumnOrder().ToArray());
+				string[] parent = ErrorContext.aw(this.registry.GetColumnOrder().ToArray());
 				for (int nIndex = 0; nIndex < parent.Length; nIndex++)
 				{
 					string str = parent[nIndex];
-					if (!Util.YP(str, "rows@next") && !Util.YP(str, this.primaryKey))
+					if (!ErrorContext.YP(str, "rows@next") && !ErrorContext.YP(str, this.primaryKey))
 					{
 						WriteColumn(a, this.registry.GetColumns().m(str), this.nameToOrdinal.m(str));
 					}
@@ -122,9 +122,9 @@ namespace GoogleSheets
 		{
 			context.lM().HJ(null);
 			// The "none" scheme forces every column to string.
-			string typeDetected = Util.YP(this.typeDetectionScheme, "none") ? "string" : column.GetTypeName();
-			string sColumnName = this.useSimpleNames ? Util.fH(column.GetName()) : column.GetName();
-			if (Util.YP(sColumnName, this.primaryKey))
+			string typeDetected = ErrorContext.YP(this.typeDetectionScheme, "none") ? "string" : column.GetTypeName();
+			string sColumnName = this.useSimpleNames ? ErrorContext.fH(column.GetName()) : column.GetName();
+			if (ErrorContext.YP(sColumnName, this.primaryKey))
 			{
 				context.ar("ColumnName", sColumnName);
 				// The key column always gets ordinal 1, whatever ordinal was passed in.

@@ -17,9 +17,9 @@ namespace GoogleSheets
             TalkSession session;
             bool flag;
 
-            // Unlike the other operations, this one refuses to run when Util.s() is true
+            // Unlike the other operations, this one refuses to run when ErrorContext.s() is true
             // instead of calling OU.
-            flag = !Util.s();
+            flag = !ErrorContext.s();
             if (!flag)
             {
                 throw new ParameterMissingException("Oops! This operation doesn't work in GAE platform.");
@@ -48,7 +48,7 @@ namespace GoogleSheets
 
             // domain was already applied by ApplyConnectionSettings; this sets it again just
             // before login.
-            flag = Util.fY(context.HY("domain"));
+            flag = ErrorContext.fY(context.HY("domain"));
             if (!flag) {
               session.H(context.HY("domain"));
             }

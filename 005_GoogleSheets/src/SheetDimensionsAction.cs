@@ -25,7 +25,7 @@ namespace GoogleSheets {
             json.h("/json/requests[0]/updateSheetProperties/fields", "gridProperties.columnCount,gridProperties.rowCount", CategoryCatalog<CategoryKind>.G);
             // With ROWS orientation the counts are used as given; any other value swaps them, so
             // rows and columns trade places.
-            if (Util.YP(sOrientation, "ROWS")) {
+            if (ErrorContext.YP(sOrientation, "ROWS")) {
                 json.p("/json/requests[0]/updateSheetProperties/properties/gridProperties/columnCount", sColumnCount);
                 json.p("/json/requests[0]/updateSheetProperties/properties/gridProperties/rowCount", sRowCount);
             } else {
@@ -34,7 +34,7 @@ namespace GoogleSheets {
             }
 
             Item ojDCxt = olEContext.lo();
-            Util.az(olEContext.lG(), ojDCxt, false);
+            ErrorContext.az(olEContext.lG(), ojDCxt, false);
             ojDCxt.YT("url", "https://sheets.googleapis.com/v4/spreadsheets/" + sSpreadsheetId + ":batchUpdate");
             ojDCxt.YT("postdata", json.ToString());
             ojDCxt.YT("requesttype", "post");
@@ -48,7 +48,7 @@ namespace GoogleSheets {
         /// </summary>
         public static void Dispatch(IRequestContext ctx, Item ojDcxt, string spreadsheetID, string sheetId, string columnCount, string rowCount) {
             Item o = ctx.lo();
-            Util.az(ojDcxt, o, false);
+            ErrorContext.az(ojDcxt, o, false);
             o.YT("SpreadSheetId", spreadsheetID);
             o.YT("SheetId", sheetId);
             o.YT("ColumnCount", columnCount);

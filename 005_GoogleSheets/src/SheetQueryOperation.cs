@@ -17,7 +17,7 @@ namespace GoogleSheets
 
         public void Execute(IRequestContext context)
         {
-            if (Util.s()) Util.OU(context, null);
+            if (ErrorContext.s()) ErrorContext.OU(context, null);
             Config = context;
 
             string query, visApiLink, token;
@@ -32,13 +32,13 @@ namespace GoogleSheets
             token = ((GoogleServiceBase)this).GetAuthToken(context, GoogleSheetsBase.ServiceName);
 
             // query without visapilink
-            if (Util.fY(visApiLink))
+            if (ErrorContext.fY(visApiLink))
             {
                 QueryListFeed(context, query, token);
             }
             else
             {
-                if (!Util.fY(query))
+                if (!ErrorContext.fY(query))
                 {
                     // Call HTTP request.
                     QueryVisualizationApi(context, visApiLink, query, token);
@@ -74,7 +74,7 @@ namespace GoogleSheets
             string worksheetId = context.HY("id");
 
             // Get the row id
-            string rowId = Util.YI(context.HY("rowid"), "");
+            string rowId = ErrorContext.YI(context.HY("rowid"), "");
 
             // Get the listfeed
             string listFeed = context.HY("listfeed");
@@ -86,25 +86,25 @@ namespace GoogleSheets
             string url = "";
 
             // use specified listfeed or row id
-            if (!Util.fY(listFeed))
+            if (!ErrorContext.fY(listFeed))
             {
                 url = listFeed;
             }
-            else if (!Util.fY(rowId))
+            else if (!ErrorContext.fY(rowId))
             {
                 url = rowId;
             }
-            else if (!Util.fY(worksheetId))
+            else if (!ErrorContext.fY(worksheetId))
             {
                 url = worksheetId.Replace("/worksheets/", "/list/") + "/private/full";
             }
             else
             {
-                if (!Util.fY(sheetName) && (!Util.fY(name) || !Util.fY(feedLink)))
+                if (!ErrorContext.fY(sheetName) && (!ErrorContext.fY(name) || !ErrorContext.fY(feedLink)))
                 {
                     // get the list feed url
                     url = base.GetAuthToken(context, token);
-                    if (Util.fY(url))
+                    if (ErrorContext.fY(url))
                         throw ApiErrorFactory.Create("QueryException", "The specified spreadsheet or worksheet cannot be found.");
                 }
                 else
@@ -115,20 +115,20 @@ namespace GoogleSheets
 
             // append the start row and other filter information
             // only if no row id is specified
-            if (Util.fY(rowId))
+            if (ErrorContext.fY(rowId))
             {
-                url = url + "?start-index=" + Util.fV(start) + "&reverse=" + Util.fV(reverse);
-                if (!Util.fY(orderBy))
+                url = url + "?start-index=" + ErrorContext.fV(start) + "&reverse=" + ErrorContext.fV(reverse);
+                if (!ErrorContext.fY(orderBy))
                 {
-                    url = url + "&orderby=" + Util.fV(orderBy);
+                    url = url + "&orderby=" + ErrorContext.fV(orderBy);
                 }
-                if (!Util.fY(maxResults))
+                if (!ErrorContext.fY(maxResults))
                 {
-                    url = url + "&max-results=" + Util.fV(maxResults);
+                    url = url + "&max-results=" + ErrorContext.fV(maxResults);
                 }
-                if (!Util.fY(query))
+                if (!ErrorContext.fY(query))
                 {
-                    url = url + "&sq=" + Util.fV(query);
+                    url = url + "&sq=" + ErrorContext.fV(query);
                 }
             }
 
@@ -140,7 +140,7 @@ namespace GoogleSheets
 
             // Prepare DataDictionary for the XReader control
             ObjectMap map = new ObjectMap();
-            if (Util.fY(context.HY("rowid")))
+            if (ErrorContext.fY(context.HY("rowid")))
             {
                 // parent element will be <feed>
                 map.p("/feed/entry@etag", "etag");
@@ -154,7 +154,7 @@ namespace GoogleSheets
                 map.p("/entry/link@href", "rowlink");
                 map.p("/entry/id'", "rowid");
             }
-            feedClient.h(map, (Util.fY(context.HY("rowid"))) ? "/feed/entry" : "/entry", true);
+            feedClient.h(map, (ErrorContext.fY(context.HY("rowid"))) ? "/feed/entry" : "/entry", true);
             feedClient.K(true);
 
             responseBuffer = new Utf8ByteBuffer();
@@ -173,7 +173,7 @@ namespace GoogleSheets
         public void ProcessCellEntry(IRequestContext context)
         {
             Item row = context.lM();
-            if (!Util.fY(row.Hr("")))
+            if (!ErrorContext.fY(row.Hr("")))
             {
                 row.YT("ggl:rowid", row.Hr(""));
                 row.HJ("");
@@ -195,10 +195,10 @@ namespace GoogleSheets
         private void QueryVisualizationApi(IRequestContext context, string visApiLink, string query, string token)
         {
             // Construct the request URL
-            string url = visApiLink + "&tq=" + Util.fV(query);
+            string url = visApiLink + "&tq=" + ErrorContext.fV(query);
             // Send HTTP GET request to the Google server to get the data
             string response = SendRequest(GoogleServiceBase.GetAction, null, token, url);
-            if (!Util.fY(response))
+            if (!ErrorContext.fY(response))
             {
                 // Remove the unnecessary function part not needed by the JSON format
                 response = StringHelper.Substring(response, 39, response.Length - 2);
@@ -252,12 +252,12 @@ namespace GoogleSheets
                         {
                             // Get the data of a column
                             string cell = GetJsonValue("/json/table/rows/[" + (i + 1) + "]/c/[" + (j + 1) + "]/", "f");
-                            if (Util.fY(cell))
+                            if (ErrorContext.fY(cell))
                             {
                                 cell = GetJsonValue("/json/table/rows/[" + (i + 1) + "]/c/[" + (j + 1) + "]/", "v");
                             }
 
-                            if (!Util.fY(cell))
+                            if (!ErrorContext.fY(cell))
                             {
                                 content.bH(labels[j] + ":" + cell + ", ");
                             }
@@ -304,7 +304,7 @@ namespace GoogleSheets
         private string QuoteJsonKeys(string text)
         {
             TextBuilder builder = new TextBuilder();
-            string[] parts = Util.KY(text.Replace("'", "\"").Replace("[,", "[\"\","), ",");
+            string[] parts = ErrorContext.KY(text.Replace("'", "\"").Replace("[,", "[\"\","), ",");
             AppendQuotedKey(builder, parts[0]);
             for (int i = 1; i < parts.Length; i++)
             {
@@ -316,7 +316,7 @@ namespace GoogleSheets
 
         private void AppendQuotedKey(TextBuilder builder, string part)
         {
-            if (Util.fY(part))
+            if (ErrorContext.fY(part))
             {
                 return;
             }

@@ -72,7 +72,7 @@ namespace GoogleSheets
       this.LoadSettings();
       // Registers the JSON error paths with EQUALS matching, so a retry happens only when the code
       // equals one of the listed values exactly.
-      Util.R(dbf, ErrorMessagePaths, ErrorCodePaths, ErrorStatusPaths, RetryStatusCodes, "EQUALS", null, null, "json");
+      ErrorContext.R(dbf, ErrorMessagePaths, ErrorCodePaths, ErrorStatusPaths, RetryStatusCodes, "EQUALS", null, null, "json");
     }
 
     //Serialization
@@ -121,7 +121,7 @@ namespace GoogleSheets
 
       try
       {
-        count = Util.PM(Table.GetExtraInfo("other:columnCount"));
+        count = ErrorContext.PM(Table.GetExtraInfo("other:columnCount"));
       }
       catch (Exception)
       {
@@ -140,7 +140,7 @@ namespace GoogleSheets
 
       try
       {
-        count = Util.PM(Table.GetExtraInfo("other:rowCount"));
+        count = ErrorContext.PM(Table.GetExtraInfo("other:rowCount"));
       }
       catch (Exception)
       {
@@ -155,9 +155,9 @@ namespace GoogleSheets
       // Stored procedures and table names that are empty or equal to "sheets" stop after the
       // settings and column setup, so Range and Table stay unset in those cases.
       bool isProcedure = false;
-      ShowEmptyRows = Util.Ys(dbf.Hr("showEmptyRows"), false);
-      HasHeader = Util.Ys(dbf.Hr("header"), true);
-      PageSize = Util.YD(base.u.GetConnectionProperty("PageSize"), 1000);
+      ShowEmptyRows = ErrorContext.Ys(dbf.Hr("showEmptyRows"), false);
+      HasHeader = ErrorContext.Ys(dbf.Hr("header"), true);
+      PageSize = ErrorContext.YD(base.u.GetConnectionProperty("PageSize"), 1000);
 
       //The following should only happen here if we do not have a stored procedure.
       bool skipStatement = (l == null ? true : l.IsStoredProcedure());
@@ -174,7 +174,7 @@ namespace GoogleSheets
 
       // The setup must run in order: resolve the range from the table name, load the table info,
       // then apply the table's own range, which can replace the one just resolved.
-      if (Util.fY(base.M) || Util.YP(base.M, "sheets") || isProcedure)
+      if (ErrorContext.fY(base.M) || ErrorContext.YP(base.M, "sheets") || isProcedure)
       {
         return;
       }
@@ -186,7 +186,7 @@ namespace GoogleSheets
       // does not parse, it falls back to 0.
       if (!dbg.y())
       {
-        HeaderIndex = Util.YD(SqlApiHelpers.FindColumnInfo("Id", dbg).GetExtraInfo("other:headerindex"), 0);
+        HeaderIndex = ErrorContext.YD(SqlApiHelpers.FindColumnInfo("Id", dbg).GetExtraInfo("other:headerindex"), 0);
       }
     }
 
@@ -196,7 +196,7 @@ namespace GoogleSheets
     /// </summary>
     private void ApplyTableRange(EvdeFen.Sql.TableInfo table)
     {
-      bool noUserRange = !Util.Ys(table.GetExtraInfo("other:IsUserDefine"), false) || Util.fY(table.GetExtraInfo("other:Range"));
+      bool noUserRange = !ErrorContext.Ys(table.GetExtraInfo("other:IsUserDefine"), false) || ErrorContext.fY(table.GetExtraInfo("other:Range"));
 
       if (!noUserRange)
       {
@@ -265,7 +265,7 @@ namespace GoogleSheets
         while (names.HS())
         {
           string name = (string)names.HQ();
-          check = Util.YP("Id", name);
+          check = ErrorContext.YP("Id", name);
 
           if (!check)
           {
@@ -316,7 +316,7 @@ namespace GoogleSheets
         {
           // When the sheet has a header, an unknown column is an error. Without a header, the
           // column name is treated as a column letter and a column is created on the fly.
-          known = Util.Ys(dbf.Hr("Header"), true);
+          known = ErrorContext.Ys(dbf.Hr("Header"), true);
 
           if (known)
           {
@@ -379,7 +379,7 @@ namespace GoogleSheets
       else //We want to scan.
       {
         int offset = 0, rowCount = 0;
-        bool hasHeader = Util.Ys(dbf.Hr("Header"), true);
+        bool hasHeader = ErrorContext.Ys(dbf.Hr("Header"), true);
 
         check = (l != null) && (l.GetStatementType() == EvdeFen.Sql.StatementType.SELECT);
 
@@ -402,7 +402,7 @@ namespace GoogleSheets
         {
           // Writes that are not SELECTs scan the RowScanDepth setting, which defaults to 100 rows,
           // plus one more row for the header when there is one.
-          rowCount = Util.YD(dbf.Hr("RowScanDepth"), 100);
+          rowCount = ErrorContext.YD(dbf.Hr("RowScanDepth"), 100);
         }
 
         check = hasHeader;
@@ -481,7 +481,7 @@ namespace GoogleSheets
     private static string BuildKeyParameter(Item request)
     {
       // An empty API key leaves out the &key parameter altogether rather than sending it blank.
-      string parameter = Util.fY(request.Hr("APIKey")) ? "" : ("&key=" + request.Hr("APIKey"));
+      string parameter = ErrorContext.fY(request.Hr("APIKey")) ? "" : ("&key=" + request.Hr("APIKey"));
       return parameter;
     }
 
@@ -495,7 +495,7 @@ namespace GoogleSheets
     {
       // The sheet name is put in single quotes so names containing spaces still work in A1
       // notation, for example 'My Sheet'!A1:C5.
-      string reference = "'" + Util.fV(GetSheetName()) + "'!" + Util.fV(GetRange().ToA1Notation());
+      string reference = "'" + ErrorContext.fV(GetSheetName()) + "'!" + ErrorContext.fV(GetRange().ToA1Notation());
       return reference;
     }
 
@@ -508,15 +508,15 @@ namespace GoogleSheets
       EvdeFen.Sql.ColumnInfo column = dbg.R(columnName);
       // The stored ordinal is 1-based, so ordinal 3 becomes index 2. Without a stored value, the
       // schema position plus 1, minus 1, gives the schema position itself.
-      int ordinal = Util.YD(column.GetExtraInfo("other:ordinal"), column.GetOrdinal() + 1) - 1;
+      int ordinal = ErrorContext.YD(column.GetExtraInfo("other:ordinal"), column.GetOrdinal() + 1) - 1;
 
       if (ordinal == -1)
       {
-        if (Util.YP(dbf.Hr("orientation"), "COLUMNS"))
+        if (ErrorContext.YP(dbf.Hr("orientation"), "COLUMNS"))
         {
           // In COLUMNS orientation, everything after the first character of the column name is
           // parsed as a number.
-          ordinal = Util.YD(StringHelper.SubstringFrom(columnName, 1), -1);
+          ordinal = ErrorContext.YD(StringHelper.SubstringFrom(columnName, 1), -1);
         }
         else
         {
@@ -540,16 +540,16 @@ namespace GoogleSheets
     {
       string orientation = dbf.Hr("Orientation");
 
-      bool check = Util.Ys(dbf.Hr("AutoAdjustRange"), false);
+      bool check = ErrorContext.Ys(dbf.Hr("AutoAdjustRange"), false);
 
       if (check)
       {
-        int rowId = Util.YD(row.Hr("id"), 0);
+        int rowId = ErrorContext.YD(row.Hr("id"), 0);
         int columnIndex = GetColumnOrdinal(columnName);
 
         // Columns and rows swap roles in COLUMNS orientation. Sizes reported as -1 (unknown) never
         // count as fitting, so they also trigger an expansion.
-        check = (!Util.YP(orientation, "ROWS") || columnIndex + 1 <= GetColumnCount() && rowId <= GetRowCount()) && (!Util.YP(orientation, "COLUMNS") || columnIndex + 1 <= GetRowCount() && rowId <= GetColumnCount());
+        check = (!ErrorContext.YP(orientation, "ROWS") || columnIndex + 1 <= GetColumnCount() && rowId <= GetRowCount()) && (!ErrorContext.YP(orientation, "COLUMNS") || columnIndex + 1 <= GetRowCount() && rowId <= GetColumnCount());
 
         if (!check)
         {

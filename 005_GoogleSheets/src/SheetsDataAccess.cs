@@ -51,7 +51,7 @@ namespace GoogleSheets {
 				if (tables == null) tables = ListTables();
 				all = tables;
 			}
-			if (Util.fY(table)) return all;
+			if (ErrorContext.fY(table)) return all;
 			List<TableInfo> found = new List<TableInfo>();
 			foreach (TableInfo info in all) if (string.Equals(info.GetTableName(), table, StringComparison.OrdinalIgnoreCase)) found.Add(info);
 			return found.ToArray();
@@ -69,7 +69,7 @@ namespace GoogleSheets {
 			}
 			foreach (Item row in Run("MELMETRO.GOOGLESHEETSADOOPS.LISTTABLES", Input(), null)) {
 				string name = row.Hr("TableName");
-				if (Util.fY(name)) continue;
+				if (ErrorContext.fY(name)) continue;
 				Hashtable extra = new Hashtable(StringComparer.OrdinalIgnoreCase);
 				foreach (string key in row.HP()) if (key.IndexOf(':') > 0) extra[key] = row.Hr(key);
 				list.Add(new TableInfo(connection.GetCatalogName(), connection.GetSchemaName(), name, "TABLE", null, row.Hr("Description"), false, extra));
@@ -78,7 +78,7 @@ namespace GoogleSheets {
 		}
 
 		public override ColumnInfo[] GetColumns(string catalog, string schema, string table) {
-			if (Util.fY(table)) return new ColumnInfo[0];
+			if (ErrorContext.fY(table)) return new ColumnInfo[0];
 			lock (this) {
 				ColumnInfo[] found;
 				if (columns.TryGetValue(table, out found)) return found;
@@ -96,12 +96,12 @@ namespace GoogleSheets {
 				input.YT("TableName", table);
 				List<ColumnInfo> list = new List<ColumnInfo>();
 				foreach (Item row in Run("MELMETRO.GOOGLESHEETSADOOPS.LISTCOLUMNS", input, null)) {
-					if (Util.fY(row.Hr("ColumnName"))) continue;
+					if (ErrorContext.fY(row.Hr("ColumnName"))) continue;
 					RequestParameters extra = new RequestParameters();
 					foreach (string key in row.HP()) if (key.IndexOf(':') > 0) extra.Add(key, row.Hr(key));
-					list.Add(ColumnFactory.Create(connection.GetCatalogName(), connection.GetSchemaName(), table, row.Hr("ColumnName"), Util.YI(row.Hr("ColumnSize"), "-1"),
-						Util.YD(row.Hr("Ordinal"), list.Count + 1) - 1, Util.YI(row.Hr("DataTypeName"), "string"), Util.Ys(row.Hr("IsKey"), false), true, null,
-						row.Hr("Description"), null, null, Util.Ys(row.Hr("IsReadOnly"), false), extra, false));
+					list.Add(ColumnFactory.Create(connection.GetCatalogName(), connection.GetSchemaName(), table, row.Hr("ColumnName"), ErrorContext.YI(row.Hr("ColumnSize"), "-1"),
+						ErrorContext.YD(row.Hr("Ordinal"), list.Count + 1) - 1, ErrorContext.YI(row.Hr("DataTypeName"), "string"), ErrorContext.Ys(row.Hr("IsKey"), false), true, null,
+						row.Hr("Description"), null, null, ErrorContext.Ys(row.Hr("IsReadOnly"), false), extra, false));
 				}
 				result = list.ToArray();
 			}
@@ -115,7 +115,7 @@ namespace GoogleSheets {
 				if (!name.EndsWith(".MIROREL")) continue;
 				string script = scripts.GetSchema(name);
 				string title = Info(script, "title") ?? name.Substring(0, name.Length - 8);
-				if (!Util.fY(procedure) && !string.Equals(title, procedure, StringComparison.OrdinalIgnoreCase)) continue;
+				if (!ErrorContext.fY(procedure) && !string.Equals(title, procedure, StringComparison.OrdinalIgnoreCase)) continue;
 				list.Add(new SpInfo(connection.GetCatalogName(), connection.GetSchemaName(), title, "PROCEDURE", Info(script, "desc") ?? Info(script, "description"), null));
 			}
 			return list.ToArray();
@@ -127,9 +127,9 @@ namespace GoogleSheets {
 			if (script == null) return list.ToArray();
 			foreach (Item row in new MetadataReader(connection, null).R(script)) {
 				if (!StringHelper.EqualsIgnoreCase(row.Hr("info:type"), "input")) continue;
-				string type = Util.YI(row.Hr("info:datatype"), "string");
+				string type = ErrorContext.YI(row.Hr("info:datatype"), "string");
 				list.Add(new SpParameterInfo(list.Count + 1, null, connection.GetCatalogName(), connection.GetSchemaName(), procedure, row.Hr("info:name"), 1,
-					ColumnFactory.DataType(type), 2000, 0, true, Util.Ys(row.Hr("info:required"), false), type, row.Hr("info:description"), null));
+					ColumnFactory.DataType(type), 2000, 0, true, ErrorContext.Ys(row.Hr("info:required"), false), type, row.Hr("info:description"), null));
 			}
 			return list.ToArray();
 		}
@@ -150,7 +150,7 @@ namespace GoogleSheets {
 					if (argument.GetValueExpr() != null) input.YT(argument.GetColumnName().TrimStart('@'), argument.GetValueExpr().Evaluate().GetValueAsString(null));
 				// An input the procedure declares with a default and is not given takes its default.
 				foreach (Item declared in new MetadataReader(connection, null).R(Info(script, null) ?? script))
-					if (StringHelper.EqualsIgnoreCase(declared.Hr("info:type"), "input") && !Util.fY(declared.Hr("info:name"))) Default(input, declared.Hr("info:name"), declared.Hr("default"));
+					if (StringHelper.EqualsIgnoreCase(declared.Hr("info:type"), "input") && !ErrorContext.fY(declared.Hr("info:name"))) Default(input, declared.Hr("info:name"), declared.Hr("default"));
 				return new RowResultSet(ScriptColumns(name, script, "output"), RunScript(script, null, input, query));
 			}
 			string table = query.GetStatement().GetTableName();
@@ -178,7 +178,7 @@ namespace GoogleSheets {
 			if (query.GetStatementType() != StatementType.SELECT) {
 				connection.SetLastBatch(new BatchInfo(query.GetStatement().GetTable(), rows, null, query));
 				long affected = 0;
-				foreach (Item row in rows) if (row.Hr("@affectedrows") != null) affected += Util.YD(row.Hr("@affectedrows"), 0);
+				foreach (Item row in rows) if (row.Hr("@affectedrows") != null) affected += ErrorContext.YD(row.Hr("@affectedrows"), 0);
 				return new RowCountResultSet(kept > 0 ? kept : affected);
 			}
 			return new RowResultSet(GetColumns(null, null, table), rows);
@@ -197,13 +197,13 @@ namespace GoogleSheets {
 				return -1;
 			Item byId = new Item();
 			if (statement.GetCriteria() is SqlCriteria) Criteria(statement.GetCriteria(), byId);
-			foreach (string key in byId.HP()) if (Util.YP(key, "Id")) return -1;
+			foreach (string key in byId.HP()) if (ErrorContext.YP(key, "Id")) return -1;
 			SqlSelectStatement select = new SqlSelectStatement();
 			select.SetTable((SqlTable)statement.GetTable().Clone());
 			select.GetColumns().Add(new SqlWildcardColumn());
 			select.SetCriteria(statement.GetCriteria() == null ? null : (SqlConditionNode)statement.GetCriteria().Clone());
 			IResultSet result = new SqlMemoryQuery(this, true, false).ExecuteQuery(new SQLQuery(new SqlParser(select), sqlQuery.GetCommandType(), sqlQuery.GetQueryId(), sqlQuery.GetBatchId()), parameters, behavior);
-			int id = Array.FindIndex(result.GetMetadata(), c => Util.YP(c.GetColumnName(), "Id"));
+			int id = Array.FindIndex(result.GetMetadata(), c => ErrorContext.YP(c.GetColumnName(), "Id"));
 			string name = statement.GetTableName() + "#Temp";
 			ResultInfoReader tables = connection.v();
 			tables.X(name);
@@ -243,7 +243,7 @@ namespace GoogleSheets {
 
 		private List<Item> RunScript(string script, string method, Item input, SqlParser query) {
 			// A mirorel:check block runs only when its attribute (an _input. one: the input) has a value.
-			string part = Regex.Replace(Part(script, method), "<mirorel:check\\s+attr=\"(?:_input\\.)?([^\"]*)\"\\s*>(.*?)</mirorel:check>", m => Util.fY(input.Hr(m.Groups[1].Value)) ? "" : m.Groups[2].Value, RegexOptions.Singleline);
+			string part = Regex.Replace(Part(script, method), "<mirorel:check\\s+attr=\"(?:_input\\.)?([^\"]*)\"\\s*>(.*?)</mirorel:check>", m => ErrorContext.fY(input.Hr(m.Groups[1].Value)) ? "" : m.Groups[2].Value, RegexOptions.Singleline);
 			List<Item> rows = new List<Item>();
 			foreach (Match step in Step.Matches(part)) {
 				Dictionary<string, string> a = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
@@ -254,7 +254,7 @@ namespace GoogleSheets {
 					string name = value.StartsWith("_input.") ? value.Substring(7) : value;
 					string setValue;
 					a.TryGetValue("value", out setValue);
-					if (!value.StartsWith("_input.") || Util.fY(input.Hr(name))) input.YT(name, setValue ?? "");
+					if (!value.StartsWith("_input.") || ErrorContext.fY(input.Hr(name))) input.YT(name, setValue ?? "");
 				} else if (step.Groups[1].Value != "set" && a.TryGetValue("op", out value)) {
 					rows.AddRange(Run(OperationKey(value), Copy(input), query));
 				}
@@ -311,7 +311,7 @@ namespace GoogleSheets {
 			new string[] { "sslcert", "SSLServerCert" }, new string[] { "timeout", "Timeout" }, new string[] { "logfile", "Logfile" }, new string[] { "verbosity", "Verbosity" } };
 
 		private static void Default(Item input, string name, string value) {
-			if (Util.fY(input.Hr(name)) && value != null) input.YT(name, value);
+			if (ErrorContext.fY(input.Hr(name)) && value != null) input.YT(name, value);
 		}
 
 		private static Item Copy(Item input) {
@@ -332,9 +332,9 @@ namespace GoogleSheets {
 				if (!StringHelper.EqualsIgnoreCase(row.Hr("info:type"), kind)) continue;
 				RequestParameters extra = new RequestParameters();
 				foreach (string key in row.HP()) if (key.StartsWith("other:", StringComparison.OrdinalIgnoreCase)) extra.Add(key, row.Hr(key));
-				list.Add(ColumnFactory.Create(connection.GetCatalogName(), connection.GetSchemaName(), table, row.Hr("info:name"), Util.YI(row.Hr("info:columnsize"), "-1"), list.Count,
-					Util.YI(row.Hr("info:datatype"), "string"), Util.Ys(row.Hr("info:iskey"), false), true, null, row.Hr("info:description"), null, null,
-					Util.Ys(row.Hr("info:isreadonly"), false), extra, false));
+				list.Add(ColumnFactory.Create(connection.GetCatalogName(), connection.GetSchemaName(), table, row.Hr("info:name"), ErrorContext.YI(row.Hr("info:columnsize"), "-1"), list.Count,
+					ErrorContext.YI(row.Hr("info:datatype"), "string"), ErrorContext.Ys(row.Hr("info:iskey"), false), true, null, row.Hr("info:description"), null, null,
+					ErrorContext.Ys(row.Hr("info:isreadonly"), false), extra, false));
 			}
 			return list.ToArray();
 		}
@@ -427,7 +427,7 @@ namespace GoogleSheets {
 			if (text == null) return null;
 			try {
 				switch (dataType) {
-					case ColumnInfo.DATA_TYPE_BOOLEAN: return Util.Ys(text, false);
+					case ColumnInfo.DATA_TYPE_BOOLEAN: return ErrorContext.Ys(text, false);
 					case ColumnInfo.DATA_TYPE_INTEGER: return int.Parse(text, NumberStyles.Any, CultureInfo.InvariantCulture);
 					case ColumnInfo.DATA_TYPE_BIGINT: return long.Parse(text, NumberStyles.Any, CultureInfo.InvariantCulture);
 					case ColumnInfo.DATA_TYPE_DOUBLE: return double.Parse(text, NumberStyles.Any, CultureInfo.InvariantCulture);

@@ -55,7 +55,7 @@ namespace GoogleSheets
         try
         {
           // An empty target table name gives null rows instead of a lookup.
-          rows = Util.fY(TargetTableName) ? null : DataClient.p(TargetTableName); //To get all of the column (meta) info associated with the table.
+          rows = ErrorContext.fY(TargetTableName) ? null : DataClient.p(TargetTableName); //To get all of the column (meta) info associated with the table.
         }
         catch (System.Exception ex)
         {

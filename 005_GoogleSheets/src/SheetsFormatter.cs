@@ -14,7 +14,7 @@ namespace GoogleSheets {
         public static string BuildRangeA1(string orientation, Int32 start, Int32 end) {
             string sc = "";
             start++;
-            bool bcR = Util.YP(orientation, "rows");
+            bool bcR = ErrorContext.YP(orientation, "rows");
             sc = sc + (bcR ? "A" + start : ToColumnLetters(start - 1) + "1") + ":";
             if (end > 0) {
               sc = sc + (bcR ? "" + end : ToColumnLetters(end - 1));
@@ -45,10 +45,10 @@ namespace GoogleSheets {
         /// </summary>
         public static TextBuilder BuildJsonPair(string name, string value, bool quote) {
             TextBuilder sb = new TextBuilder();
-            if (!Util.fY(value)) {
-                sb.bH(Util.Yz(name, true));
+            if (!ErrorContext.fY(value)) {
+                sb.bH(ErrorContext.Yz(name, true));
                 sb.bH(":");
-                sb.bH(Util.Yz(value, quote));
+                sb.bH(ErrorContext.Yz(value, quote));
                 sb.bH(",");
             }
             return sb;

@@ -24,18 +24,18 @@ namespace GoogleSheets {
 		public override void HandleRows(Item[] rows) {
 			if (rows != null) foreach (Item row in rows) rowsToSend.Add(row);
 			BatchBuilder batch = new BatchBuilder();
-			batch.h("/json/majorDimension", Util.YI(dbf.Hr("Orientation"), "ROWS"), CategoryCatalog<CategoryKind>.G);
+			batch.h("/json/majorDimension", ErrorContext.YI(dbf.Hr("Orientation"), "ROWS"), CategoryCatalog<CategoryKind>.G);
 			int index = 0;
 			foreach (Item row in rowsToSend) {
 				foreach (string column in row.HP()) {
-					if (Util.YP(column, "Id")) continue;
+					if (ErrorContext.YP(column, "Id")) continue;
 					string value = row.Hr(column);
 					if (value == null) continue;
 					batch.h("/json/values[" + index + "][" + (this.GetColumnOrdinal(column) - 1) + "]", ConnectionHelpers.FormatDate(dbf, value), CategoryCatalog<CategoryKind>.G);
 				}
 				index++;
 			}
-			dbh = "https://sheets.googleapis.com/v4/spreadsheets/" + GetSpreadsheetId() + "/values/" + Util.fV("'" + GetSheetName() + "'!" + Range.ToA1Notation()) + ":append?" + SheetsConnection.BuildWriteQueryString(dbf);
+			dbh = "https://sheets.googleapis.com/v4/spreadsheets/" + GetSpreadsheetId() + "/values/" + ErrorContext.fV("'" + GetSheetName() + "'!" + Range.ToA1Notation()) + ":append?" + SheetsConnection.BuildWriteQueryString(dbf);
 			dbf.YT("postdata", batch.ToString());
 			dbf.YT("header", "false");
 			J = "POST";
@@ -74,10 +74,10 @@ namespace GoogleSheets {
 		/// <summary>One deleteDimension request an id, the highest first so the others keep their place.</summary>
 		private void BuildDelete(string[] ids) {
 			int[] places = new int[ids.Length];
-			for (int i = 0; i < ids.Length; i++) places[i] = Util.PM(ids[i]);
+			for (int i = 0; i < ids.Length; i++) places[i] = ErrorContext.PM(ids[i]);
 			Array.Sort(places);
 			Array.Reverse(places);
-			string dimension = Util.YP(dbf.Hr("Orientation"), "COLUMNS") ? "COLUMNS" : "ROWS";
+			string dimension = ErrorContext.YP(dbf.Hr("Orientation"), "COLUMNS") ? "COLUMNS" : "ROWS";
 			BatchBuilder batch = new BatchBuilder();
 			for (int i = 0; i < places.Length; i++) {
 				string path = "/json/requests[" + i + "]/deleteDimension/range/";
@@ -86,7 +86,7 @@ namespace GoogleSheets {
 				batch.h(path + "startIndex", (places[i] - 1) + "", CategoryCatalog<CategoryKind>.a);
 				batch.h(path + "endIndex", places[i] + "", CategoryCatalog<CategoryKind>.a);
 			}
-			dbh = "https://sheets.googleapis.com/v4/spreadsheets/" + GetSpreadsheetId() + ":batchUpdate" + (Util.fY(dbf.Hr("APIKey")) ? "" : "?key=" + dbf.Hr("APIKey"));
+			dbh = "https://sheets.googleapis.com/v4/spreadsheets/" + GetSpreadsheetId() + ":batchUpdate" + (ErrorContext.fY(dbf.Hr("APIKey")) ? "" : "?key=" + dbf.Hr("APIKey"));
 			dbf.YT("postdata", batch.ToString());
 			dbf.YT("header", "false");
 			J = "POST";
@@ -110,7 +110,7 @@ namespace GoogleSheets {
 			this.L = step;
 			dbf.YT("TableName", M);
 			// The schema step knows the key by the name the row writers give the first column.
-			if (Util.fY(dbf.Hr("PrimaryKey"))) dbf.YT("PrimaryKey", Util.YI(dbf.Hr("primaryKeyIdentifier"), "id"));
+			if (ErrorContext.fY(dbf.Hr("PrimaryKey"))) dbf.YT("PrimaryKey", ErrorContext.YI(dbf.Hr("primaryKeyIdentifier"), "id"));
 			dbh = BuildSpreadsheetUrl() + "?" + SheetsConnection.BuildReadQueryString(dbf);
 			N = "/json/values";
 		}
@@ -127,10 +127,10 @@ namespace GoogleSheets {
 	internal class ListSheetsOperation : SheetsConnection, IApiMethod {
 		public override void Process(IRequestContext context) {
 			Configure(context);
-			string id = Util.YI(dbf.Hr("spreadsheetid"), "");
+			string id = ErrorContext.YI(dbf.Hr("spreadsheetid"), "");
 			if (id.Length == 0) {
-				string[] ids = Util.KY(Util.YI(u == null ? null : u.GetConnectionProperty("Spreadsheet"), ""), ",");
-				foreach (string one in ids) if (!Util.fY(one)) List(one.Trim());
+				string[] ids = ErrorContext.KY(ErrorContext.YI(u == null ? null : u.GetConnectionProperty("Spreadsheet"), ""), ",");
+				foreach (string one in ids) if (!ErrorContext.fY(one)) List(one.Trim());
 				return;
 			}
 			List(id);
@@ -139,7 +139,7 @@ namespace GoogleSheets {
 		private void List(string spreadsheetId) {
 			Item request = P.lo();
 			ConnectionHelpers.CopyParameters(dbf, request);
-			request.YT("url", "https://sheets.googleapis.com/v4/spreadsheets/" + spreadsheetId + "?includeGridData=false" + (Util.fY(dbf.Hr("APIKey")) ? "" : "&key=" + dbf.Hr("APIKey")));
+			request.YT("url", "https://sheets.googleapis.com/v4/spreadsheets/" + spreadsheetId + "?includeGridData=false" + (ErrorContext.fY(dbf.Hr("APIKey")) ? "" : "&key=" + dbf.Hr("APIKey")));
 			request.YT("requesttype", "GET");
 			string body = SheetsHttp.Get(P, request);
 			System.Xml.Linq.XElement root = SheetsHttp.Parse(body);
@@ -182,7 +182,7 @@ namespace GoogleSheets {
 		public void Execute(IRequestContext context) {
 			string table = context.HY("TableName");
 			string file = context.HY("FileName");
-			if (Util.fY(table) || Util.fY(file))
+			if (ErrorContext.fY(table) || ErrorContext.fY(file))
 				throw new ApiException("400", "TableName and FileName are required.");
 			ColumnInfo[] columns = SqlApiHelpers.ListColumnsForTable(context, table);
 			StringBuilder script = new StringBuilder();
@@ -209,7 +209,7 @@ namespace GoogleSheets {
 		}
 
 		private static void Method(StringBuilder script, string method, string op) {
-			if (Util.fY(op)) return;
+			if (ErrorContext.fY(op)) return;
 			script.Append("  <mirorel:script method=\"").Append(method).Append("\">\n    <mirorel:call op=\"").Append(Escape(op)).Append("\">\n      <mirorel:push/>\n    </mirorel:call>\n  </mirorel:script>\n");
 		}
 
@@ -227,7 +227,7 @@ namespace GoogleSheets {
 			if ((int)response.StatusCode >= 400) {
 				string message = null;
 				try { message = Text(Parse(body), "error", "message"); } catch (Exception) { }
-				throw new ApiException(((int)response.StatusCode).ToString(), Util.YI(message, response.StatusDescription));
+				throw new ApiException(((int)response.StatusCode).ToString(), ErrorContext.YI(message, response.StatusDescription));
 			}
 			return body;
 		}

@@ -252,34 +252,34 @@ namespace GoogleSheets
 			}
 			// PageSize is copied from the connection only when the request does not already carry
 			// one, so a value set on the request beforehand is kept.
-			flag = (Util.fY(request.Hr("PageSize")) && !Util.fY(connection.GetConnectionProperty("PageSize")));
+			flag = (ErrorContext.fY(request.Hr("PageSize")) && !ErrorContext.fY(connection.GetConnectionProperty("PageSize")));
 			if (flag)
 			{
 				request.YT("PageSize", connection.GetConnectionProperty("PageSize"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("SSLCert")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("SSLCert")));
 			if (flag)
 			{
 				request.YT("SSLCert", connection.GetConnectionProperty("SSLCert"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("SSLServerCert")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("SSLServerCert")));
 			if (flag)
 			{
 				// SSLServerCert is written under the same SSLCert key as the SSLCert property, and
 				// it is written after it.
 				request.YT("SSLCert", connection.GetConnectionProperty("SSLServerCert"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("Logfile")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("Logfile")));
 			if (flag)
 			{
 				request.YT("Logfile", connection.GetConnectionProperty("Logfile"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("Verbosity")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("Verbosity")));
 			if (flag)
 			{
 				request.YT("Verbosity", connection.GetConnectionProperty("Verbosity"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("FirewallServer")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("FirewallServer")));
 			if (flag)
 			{
 				request.YT("firewall_server", connection.GetConnectionProperty("FirewallServer"));
@@ -287,197 +287,197 @@ namespace GoogleSheets
 			string connectionProperty = connection.GetConnectionProperty("FirewallType");
 			// A FirewallType of NONE, in any letter case, is not passed on. Other values are sent
 			// in upper case.
-			flag = (!Util.fY(connectionProperty) && !connectionProperty.ToUpper().Equals("NONE"));
+			flag = (!ErrorContext.fY(connectionProperty) && !connectionProperty.ToUpper().Equals("NONE"));
 			if (flag)
 			{
 				request.YT("firewall_type", connectionProperty.ToUpper());
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("FirewallUser")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("FirewallUser")));
 			if (flag)
 			{
 				request.YT("firewall_user", connection.GetConnectionProperty("FirewallUser"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("FirewallPassword")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("FirewallPassword")));
 			if (flag)
 			{
 				request.YT("firewall_password", connection.GetConnectionProperty("FirewallPassword"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("FirewallPort")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("FirewallPort")));
 			if (flag)
 			{
 				request.YT("firewall_port", connection.GetConnectionProperty("FirewallPort"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("ProxyAutoDetect")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("ProxyAutoDetect")));
 			if (flag)
 			{
 				request.YT("proxy_auto", connection.GetConnectionProperty("ProxyAutoDetect").ToUpper());
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("ProxyAuthScheme")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("ProxyAuthScheme")));
 			if (flag)
 			{
 				request.YT("proxy_authscheme", connection.GetConnectionProperty("ProxyAuthScheme").ToUpper());
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("ProxySSLType")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("ProxySSLType")));
 			if (flag)
 			{
 				request.YT("proxy_ssltype", connection.GetConnectionProperty("ProxySSLType"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("ProxyServer")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("ProxyServer")));
 			if (flag)
 			{
 				request.YT("proxy_server", connection.GetConnectionProperty("ProxyServer"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("ProxyUser")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("ProxyUser")));
 			if (flag)
 			{
 				request.YT("proxy_user", connection.GetConnectionProperty("ProxyUser"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("ProxyPassword")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("ProxyPassword")));
 			if (flag)
 			{
 				request.YT("proxy_password", connection.GetConnectionProperty("ProxyPassword"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("ProxyPort")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("ProxyPort")));
 			if (flag)
 			{
 				request.YT("proxy_port", connection.GetConnectionProperty("ProxyPort"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("ProxyExceptions")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("ProxyExceptions")));
 			if (flag)
 			{
 				request.YT("proxy_exceptions", connection.GetConnectionProperty("ProxyExceptions"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("Timeout")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("Timeout")));
 			if (flag)
 			{
 				request.YT("timeout", connection.GetConnectionProperty("Timeout"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("HTTPTestFile")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("HTTPTestFile")));
 			if (flag)
 			{
 				request.YT("__httptestfile", connection.GetConnectionProperty("HTTPTestFile"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("GenerateHTTPTestFile")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("GenerateHTTPTestFile")));
 			if (flag)
 			{
 				request.YT("__genhttptestfile", connection.GetConnectionProperty("GenerateHTTPTestFile"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("GenerateHTTPTestFileParams")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("GenerateHTTPTestFileParams")));
 			if (flag)
 			{
 				request.YT("__genhttptestfileparams", connection.GetConnectionProperty("GenerateHTTPTestFileParams"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("UseHTTPLight")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("UseHTTPLight")));
 			if (flag)
 			{
 				request.YT("UsePlatformHTTP", connection.GetConnectionProperty("UseHTTPLight"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("UseManagedSecurityAPI")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("UseManagedSecurityAPI")));
 			if (flag)
 			{
 				request.YT("usemanagedsecurityapi", connection.GetConnectionProperty("UseManagedSecurityAPI"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("UseInternalSecurityAPI")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("UseInternalSecurityAPI")));
 			if (flag)
 			{
 				request.YT("useinternalsecurityapi", connection.GetConnectionProperty("UseInternalSecurityAPI"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("UseHTTPKeepAlive")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("UseHTTPKeepAlive")));
 			if (flag)
 			{
 				request.YT("usehttpkeepalive", connection.GetConnectionProperty("UseHTTPKeepAlive"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("RecordToFile")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("RecordToFile")));
 			if (flag)
 			{
 				request.YT("recordtofile", connection.GetConnectionProperty("RecordToFile"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("kerberosspn")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("kerberosspn")));
 			if (flag)
 			{
 				request.YT("kerberosspn", connection.GetConnectionProperty("kerberosspn"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("kerberostoken")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("kerberostoken")));
 			if (flag)
 			{
 				request.YT("kerberostoken", connection.GetConnectionProperty("kerberostoken"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("kerberoskeytabfile")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("kerberoskeytabfile")));
 			if (flag)
 			{
 				request.YT("kerberoskeytabfile", connection.GetConnectionProperty("kerberoskeytabfile"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("KerberosKDC")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("KerberosKDC")));
 			if (flag)
 			{
 				request.YT("KerberosKDC", connection.GetConnectionProperty("KerberosKDC"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("KerberosRealm")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("KerberosRealm")));
 			if (flag)
 			{
 				request.YT("KerberosRealm", connection.GetConnectionProperty("KerberosRealm"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("OAuthTokenLeaseTime")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("OAuthTokenLeaseTime")));
 			if (flag)
 			{
 				request.YT("OAuthTokenLeaseTime", connection.GetConnectionProperty("OAuthTokenLeaseTime"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("webservertimeout")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("webservertimeout")));
 			if (flag)
 			{
 				request.YT("webservertimeout", connection.GetConnectionProperty("webservertimeout"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("SSLClientCertType")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("SSLClientCertType")));
 			if (flag)
 			{
 				request.YT("SSLClientCertType", connection.GetConnectionProperty("SSLClientCertType"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("SSLClientCert")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("SSLClientCert")));
 			if (flag)
 			{
 				request.YT("SSLClientCert", connection.GetConnectionProperty("SSLClientCert"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("SSLClientCertPassword")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("SSLClientCertPassword")));
 			if (flag)
 			{
 				request.YT("SSLClientCertPassword", connection.GetConnectionProperty("SSLClientCertPassword"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("SSLClientCertSubject")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("SSLClientCertSubject")));
 			if (flag)
 			{
 				request.YT("SSLClientCertSubject", connection.GetConnectionProperty("SSLClientCertSubject"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("SupportEnhancedSQL")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("SupportEnhancedSQL")));
 			if (flag)
 			{
 				request.YT("SupportEnhancedSQL", connection.GetConnectionProperty("SupportEnhancedSQL"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("ReturnCatalog")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("ReturnCatalog")));
 			if (flag)
 			{
 				request.YT("ReturnCatalog", connection.GetConnectionProperty("ReturnCatalog"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("ReturnSchema")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("ReturnSchema")));
 			if (flag)
 			{
 				request.YT("ReturnSchema", connection.GetConnectionProperty("ReturnSchema"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("cookies")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("cookies")));
 			if (flag)
 			{
 				SqlApiHelpers.ApplyCookies(connection.GetConnectionProperty("cookies"), request);
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("OEMOAuthSuccess")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("OEMOAuthSuccess")));
 			if (flag)
 			{
 				request.YT("OEMOAuthSuccess", connection.GetConnectionProperty("OEMOAuthSuccess"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("OEMOAuthFailure")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("OEMOAuthFailure")));
 			if (flag)
 			{
 				request.YT("OEMOAuthFailure", connection.GetConnectionProperty("OEMOAuthFailure"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("UserAgent")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("UserAgent")));
 			if (flag)
 			{
 				request.YT("UserAgent", connection.GetConnectionProperty("UserAgent"));
@@ -497,7 +497,7 @@ namespace GoogleSheets
 					{
 						string propertyName = StringHelper.SubstringFrom(text, "IntConfig".Length);
 						string connectionProperty2 = connection.GetConnectionProperty(text);
-						flag = (!Util.fY(propertyName) && !Util.fY(connectionProperty2));
+						flag = (!ErrorContext.fY(propertyName) && !ErrorContext.fY(connectionProperty2));
 						if (flag)
 						{
 							request.YT("internalconfig#", propertyName + "=" + connectionProperty2);
@@ -511,23 +511,23 @@ namespace GoogleSheets
 					}
 				}
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("RetryStatusCodes")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("RetryStatusCodes")));
 			if (flag)
 			{
 				request.YT("RetryStatusCodes", connection.GetConnectionProperty("RetryStatusCodes"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("PlatformErrors")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("PlatformErrors")));
 			if (flag)
 			{
 				request.YT("PlatformErrors", connection.GetConnectionProperty("PlatformErrors"));
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("customheaders")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("customheaders")));
 			if (flag)
 			{
 				// Custom headers may hold a literal backslash-r-backslash-n sequence as a line
 				// separator. It is turned into a newline before splitting, and stray carriage
 				// returns are then stripped from each line.
-				string[] array = Util.KK(Util.aS(connection.GetConnectionProperty("customheaders"), "\\r\\n", "\n"), '\n');
+				string[] array = ErrorContext.KK(ErrorContext.aS(connection.GetConnectionProperty("customheaders"), "\\r\\n", "\n"), '\n');
 				int num;
 				for (int i = 0; i < array.Length; i = num + 1)
 				{
@@ -553,7 +553,7 @@ namespace GoogleSheets
 					num = i;
 				}
 			}
-			flag = (!Util.fY(connection.GetConnectionProperty("customurlparams")));
+			flag = (!ErrorContext.fY(connection.GetConnectionProperty("customurlparams")));
 			if (flag)
 			{
 				request.YT("customurlparams", connection.GetConnectionProperty("customurlparams"));
@@ -583,7 +583,7 @@ namespace GoogleSheets
 		/// </summary>
 		public static void ApplyCookies(string cookies, Item request)
 		{
-			string[] array = Util.KK(cookies, ';');
+			string[] array = ErrorContext.KK(cookies, ';');
 			for (int i = 0; i < array.Length; i++)
 			{
 				string text = array[i].Trim();
@@ -712,7 +712,7 @@ namespace GoogleSheets
 				QueryParameter result;
 				if (flag)
 				{
-					flag = Util.u(parameterName, 1, queryParameter.GetName(), 0);
+					flag = ErrorContext.u(parameterName, 1, queryParameter.GetName(), 0);
 					if (flag)
 					{
 						result = queryParameter;
@@ -721,7 +721,7 @@ namespace GoogleSheets
 				}
 				else
 				{
-					flag = Util.u(parameterName, 0, queryParameter.GetName(), 0);
+					flag = ErrorContext.u(parameterName, 0, queryParameter.GetName(), 0);
 					if (flag)
 					{
 						result = queryParameter;
@@ -877,7 +877,7 @@ namespace GoogleSheets
 					int num = name.StartsWith("@") ? 1 : 0;
 					string parameterName = queryParameter.GetName();
 					int num2 = parameterName.StartsWith("@") ? 1 : 0;
-					if (Util.u(name, num, parameterName, num2))
+					if (ErrorContext.u(name, num, parameterName, num2))
 					{
 						result = queryParameter;
 						return result;
@@ -988,7 +988,7 @@ namespace GoogleSheets
 		}
 		private static string NormalizeName(string name)
 		{
-			return Util.fH(name);
+			return ErrorContext.fH(name);
 		}
 		public static bool IsNumeric(object value)
 		{
@@ -1086,7 +1086,7 @@ namespace GoogleSheets
 							int num = 0;
 							while (num < columns.A())
 							{
-								flag = Util.YP(columns.W(num).GetColumnName(), current.GetColumnName());
+								flag = ErrorContext.YP(columns.W(num).GetColumnName(), current.GetColumnName());
 								if (flag)
 								{
 									flag2 = true;
@@ -1209,7 +1209,7 @@ namespace GoogleSheets
 			}
 			catch (Exception ex)
 			{
-				throw new ApiException("ListColumns", Util.ar(ex), ex);
+				throw new ApiException("ListColumns", ErrorContext.ar(ex), ex);
 			}
 			// An empty column list is reported as a missing table. A connection failure is wrapped
 			// separately above.
@@ -1288,7 +1288,7 @@ namespace GoogleSheets
 				}
 				catch (Exception ex)
 				{
-					throw new ApiException("ListTables", Util.ar(ex), ex);
+					throw new ApiException("ListTables", ErrorContext.ar(ex), ex);
 				}
 			}
 			// A name that is found in neither list is an error. So is a name found in both lists,
@@ -1361,8 +1361,8 @@ namespace GoogleSheets
 				// The extra info named by extraInfoName overrides the column name sent to the
 				// filter. If that info is empty, or no name is given, the plain column name is
 				// used.
-				string text = Util.fY(extraInfoName) ? "" : columnInfo.GetExtraInfo(extraInfoName);
-				flag = Util.fY(text);
+				string text = ErrorContext.fY(extraInfoName) ? "" : columnInfo.GetExtraInfo(extraInfoName);
+				flag = ErrorContext.fY(text);
 				if (flag)
 				{
 					text = columnInfo.GetColumnName();
@@ -1438,13 +1438,13 @@ namespace GoogleSheets
 		{
 			string columnName = column.GetColumnName();
 			string text = column.GetExtraInfo(extraInfoName);
-			bool flag = Util.fY(text);
+			bool flag = ErrorContext.fY(text);
 			// A mapping is written only when the extra info is set and differs from the column
 			// name, so columns whose path equals their name add nothing.
 			if (!flag)
 			{
 				text = column.GetExtraInfo(extraInfoName);
-				flag = Util.YP(text, columnName);
+				flag = ErrorContext.YP(text, columnName);
 				if (!flag)
 				{
 					request.YT("elementmap:path#", pathPrefix + text);
@@ -1728,7 +1728,7 @@ namespace GoogleSheets
 		}
 		public static string BuildApiScript(TableInfo table, ColumnInfo[] columns, Item settings, string getOperation, string postOperation, string mergeOperation, string deleteOperation, string getDeletedOperation, bool escapeNames)
 		{
-			string text = escapeNames ? Util.fH(table.GetTableName()) : Util.af(table.GetTableName(), false, true);
+			string text = escapeNames ? ErrorContext.fH(table.GetTableName()) : ErrorContext.af(table.GetTableName(), false, true);
 			TextBuilder attributes = new TextBuilder();
 			// The table's other: attributes are rendered here into the info element. The same
 			// builder is later cleared and refilled per column by AppendOtherAttributes, so it
@@ -1759,7 +1759,7 @@ namespace GoogleSheets
 				{
 					// If the IsPseudoColumn extra info cannot be read, the exception is dropped
 					// and the column is treated as an ordinary column.
-					flag = Util.Ys(columnInfo.GetExtraInfo("IsPseudoColumn"), false);
+					flag = ErrorContext.Ys(columnInfo.GetExtraInfo("IsPseudoColumn"), false);
 				}
 				catch (Exception)
 				{
@@ -1796,13 +1796,13 @@ namespace GoogleSheets
 					catch (ApiException)
 					{
 					}
-					script.bH("  <api:set attr=\"").bH(Util.af(text2, false, true)).bH("\" value=\"").bH(value).bH("\" />\r\n");
+					script.bH("  <api:set attr=\"").bH(ErrorContext.af(text2, false, true)).bH("\" value=\"").bH(value).bH("\" />\r\n");
 				}
 			}
 			script.bH(SqlApiHelpers.BuildMethodScript("GET", getOperation));
 			// Tables of type VIEW get only the GET method. POST, MERGE, DELETE and GETDELETED are
 			// written only for other table types.
-			flag3 = !Util.YP(table.GetTableType(), "VIEW");
+			flag3 = !ErrorContext.YP(table.GetTableType(), "VIEW");
 			if (flag3)
 			{
 				script.bH(SqlApiHelpers.BuildMethodScript("POST", postOperation));
@@ -1818,10 +1818,10 @@ namespace GoogleSheets
 		{
 			string text = ColumnFactory.A(column.GetDataType());
 			string keyAttribute = column.GetIsKey() ? " key=\"true\"" : "";
-			string text3 = " isrequired=\"" + Util.YI(column.GetExtraInfo("IsRequired"), "") + "\"";
+			string text3 = " isrequired=\"" + ErrorContext.YI(column.GetExtraInfo("IsRequired"), "") + "\"";
 			string sizeAttributes = SqlApiHelpers.GetSizeAttributes(column);
 			string text4 = SqlApiHelpers.GetReadonlyAttribute(column, tableType);
-			string text5 = Util.fY(column.GetReference()) ? "" : (" references=\"" + column.GetReference() + "\"");
+			string text5 = ErrorContext.fY(column.GetReference()) ? "" : (" references=\"" + column.GetReference() + "\"");
 			// The shared attributes builder is cleared and refilled for this column only. The
 			// table's attributes were already written into the info line, so reusing the builder
 			// does not change that line.
@@ -1831,14 +1831,14 @@ namespace GoogleSheets
 			string text6 = "<" + (isPseudoColumn ? "input" : "attr") + " name=\"{0}\" xs:type=\"{1}\"{2}{3}{4}{5}{6} description=\"{7}\"{8}/>";
 			string format = text6;
 			object[] array = new object[9];
-			array[0] = (escapeNames ? Util.fH(column.GetColumnName()) : Util.af(column.GetColumnName(), false, true));
+			array[0] = (escapeNames ? ErrorContext.fH(column.GetColumnName()) : ErrorContext.af(column.GetColumnName(), false, true));
 			array[1] = text;
 			array[2] = keyAttribute;
 			array[3] = text3;
 			array[4] = sizeAttributes;
 			array[5] = text4;
 			array[6] = text5;
-			array[7] = Util.fD(Util.YI(column.GetDescription(), ""));
+			array[7] = ErrorContext.fD(ErrorContext.YI(column.GetDescription(), ""));
 			array[8] = attributes.ToString();
 			string result = string.Format(format, array);
 			return result;
@@ -1868,7 +1868,7 @@ namespace GoogleSheets
 			string text = "";
 			// Views get no readonly attribute. For any other table type the attribute is always
 			// written, either true or false.
-			bool flag = !Util.YP(tableType, "VIEW");
+			bool flag = !ErrorContext.YP(tableType, "VIEW");
 			string result;
 			if (flag)
 			{
@@ -1897,7 +1897,7 @@ namespace GoogleSheets
 				if (flag)
 				{
 					string extraInfo = column.GetExtraInfo(text);
-					builder.bH(" " + text.ToLower() + "=\"" + Util.fD(extraInfo) + "\"");
+					builder.bH(" " + text.ToLower() + "=\"" + ErrorContext.fD(extraInfo) + "\"");
 				}
 			}
 		}
@@ -1913,7 +1913,7 @@ namespace GoogleSheets
 				if (flag)
 				{
 					string extraInfo = table.GetExtraInfo(text);
-					builder.bH(" " + text.ToLower() + "=\"" + Util.fD(extraInfo) + "\"");
+					builder.bH(" " + text.ToLower() + "=\"" + ErrorContext.fD(extraInfo) + "\"");
 				}
 			}
 		}
@@ -1922,7 +1922,7 @@ namespace GoogleSheets
 			string text = "";
 			// An empty operation means that method is left out of the script entirely, and an
 			// empty string is returned.
-			bool flag = Util.fY(method) || Util.fY(operation);
+			bool flag = ErrorContext.fY(method) || ErrorContext.fY(operation);
 			string result;
 			if (flag)
 			{
@@ -1955,7 +1955,7 @@ namespace GoogleSheets
 				if (flag)
 				{
 					SqlCriteria sqlCriteria = (SqlCriteria)expression;
-					flag = (sqlCriteria.GetLeft() is SqlGeneralColumn && Util.YP(((SqlGeneralColumn)sqlCriteria.GetLeft()).GetColumnName(), columnName) && sqlCriteria.GetRight() is SqlExpressionList && sqlCriteria.GetOperator() == ComparisonType.IN);
+					flag = (sqlCriteria.GetLeft() is SqlGeneralColumn && ErrorContext.YP(((SqlGeneralColumn)sqlCriteria.GetLeft()).GetColumnName(), columnName) && sqlCriteria.GetRight() is SqlExpressionList && sqlCriteria.GetOperator() == ComparisonType.IN);
 					if (flag)
 					{
 						SqlExpression[] exprList = ((SqlExpressionList)sqlCriteria.GetRight()).GetExprList();
@@ -1999,7 +1999,7 @@ namespace GoogleSheets
 				if (flag)
 				{
 					SqlCriteria sqlCriteria = (SqlCriteria)expression;
-					flag = (sqlCriteria.GetLeft() is SqlGeneralColumn && Util.YP(((SqlGeneralColumn)sqlCriteria.GetLeft()).GetColumnName(), columnName) && sqlCriteria.GetRight() is SqlExpressionList && sqlCriteria.GetOperator() == ComparisonType.IN);
+					flag = (sqlCriteria.GetLeft() is SqlGeneralColumn && ErrorContext.YP(((SqlGeneralColumn)sqlCriteria.GetLeft()).GetColumnName(), columnName) && sqlCriteria.GetRight() is SqlExpressionList && sqlCriteria.GetOperator() == ComparisonType.IN);
 					if (flag)
 					{
 						SqlExpression[] exprList = ((SqlExpressionList)sqlCriteria.GetRight()).GetExprList();
@@ -2022,7 +2022,7 @@ namespace GoogleSheets
 								flag = (chunk.GetCount() == chunkSize);
 								if (flag)
 								{
-									chunks.Add(Util.KV(",", Util.aD(chunk)));
+									chunks.Add(ErrorContext.KV(",", ErrorContext.aD(chunk)));
 									chunk.Clear();
 								}
 							}
@@ -2030,7 +2030,7 @@ namespace GoogleSheets
 						flag = (chunk.GetCount() > 0);
 						if (flag)
 						{
-							chunks.Add(Util.KV(",", Util.aD(chunk)));
+							chunks.Add(ErrorContext.KV(",", ErrorContext.aD(chunk)));
 						}
 					}
 				}
@@ -2150,8 +2150,8 @@ namespace GoogleSheets
 				string key = columnInfo.GetColumnName().ToLower();
 				// Slashes in the alias are replaced with '_' before matching, so the alias "a/b"
 				// looks for the key "a_b".
-				string text = Util.aS(columnInfo.GetExtraInfo(extraInfoName), "/", "_");
-				bool flag = !Util.fY(text);
+				string text = ErrorContext.aS(columnInfo.GetExtraInfo(extraInfoName), "/", "_");
+				bool flag = !ErrorContext.fY(text);
 				if (flag)
 				{
 					flag = lowerCase;
@@ -2199,7 +2199,7 @@ namespace GoogleSheets
 				ColumnInfo columnInfo = array[i];
 				string columnName = columnInfo.GetColumnName();
 				string text = input.Hr(columnName);
-				bool flag = Util.Ys(columnInfo.GetExtraInfo(extraInfoName), false) && !Util.fY(text);
+				bool flag = ErrorContext.Ys(columnInfo.GetExtraInfo(extraInfoName), false) && !ErrorContext.fY(text);
 				if (flag)
 				{
 					columnIndexes.p(columnName.ToLower(), num);
@@ -2238,13 +2238,13 @@ namespace GoogleSheets
 				row.YT("ErrorMessage", result.Hr("ErrorMessage"));
 				row.YT("ErrorStatusCode", result.Hr("ErrorStatusCode"));
 				row.YT("ErrorDescription", result.Hr("ErrorDescription"));
-				row.YT("Success", Util.fx(Util.Ys(result.Hr("Success"), false)));
+				row.YT("Success", ErrorContext.fx(ErrorContext.Ys(result.Hr("Success"), false)));
 				ColumnInfo[] array = columns;
 				for (int j = 0; j < array.Length; j++)
 				{
 					ColumnInfo columnInfo = array[j];
 					string columnName = columnInfo.GetColumnName();
-					row.YT(columnName, Util.YI(result.Hr(columnName), ""));
+					row.YT(columnName, ErrorContext.YI(result.Hr(columnName), ""));
 				}
 				try
 				{
@@ -2329,8 +2329,8 @@ namespace GoogleSheets
 		}
 		public static string[] GetReplicateCheckColumns(IDataConnection connection, SqlTable table, ILogger logger)
 		{
-			string connectionProperty = Util.YI(connection.GetConnectionProperty("ReplicateTimeCheckColumns"), "");
-			string[] result = SqlApiHelpers.GetReplicateColumns(connection, table, logger, connectionProperty, Util.KV(",", ConnectorConfiguration.optionBuilder.GetConfigAsStringArray(DbOptions.ReplicateExtraCheckColumns, new string[]
+			string connectionProperty = ErrorContext.YI(connection.GetConnectionProperty("ReplicateTimeCheckColumns"), "");
+			string[] result = SqlApiHelpers.GetReplicateColumns(connection, table, logger, connectionProperty, ErrorContext.KV(",", ConnectorConfiguration.optionBuilder.GetConfigAsStringArray(DbOptions.ReplicateExtraCheckColumns, new string[]
 			{
 				""
 			})));
@@ -2370,7 +2370,7 @@ namespace GoogleSheets
 				{
 					logger.Log(2, "", StringFormatter.Format("Warning: {0}", new object[]
 					{
-						Util.ar(ex)
+						ErrorContext.ar(ex)
 					}));
 				}
 			}
@@ -2413,7 +2413,7 @@ namespace GoogleSheets
 						text3 = array[1];
 						text4 = array[2];
 					}
-					text = Util.Pe(sqlBuilder.BuildTable(new SqlTable(text2, text3, text4)));
+					text = ErrorContext.Pe(sqlBuilder.BuildTable(new SqlTable(text2, text3, text4)));
 					tableColumns.p(text, row.m);
 				}
 				row = parser.F();
@@ -2421,7 +2421,7 @@ namespace GoogleSheets
 			// The lookup tries the most specific name first: catalog.schema.table, then
 			// schema.table, then the table name alone. Default columns are used only when none of
 			// these match.
-			string key = Util.Pe(sqlBuilder.BuildTable(new SqlTable(catalog, schema, tableName)));
+			string key = ErrorContext.Pe(sqlBuilder.BuildTable(new SqlTable(catalog, schema, tableName)));
 			bool flag3 = false;
 			bool found = tableColumns.ContainsKey(key);
 			if (found)
@@ -2431,7 +2431,7 @@ namespace GoogleSheets
 			found = !flag3;
 			if (found)
 			{
-				key = Util.Pe(sqlBuilder.BuildTable(new SqlTable(null, schema, tableName)));
+				key = ErrorContext.Pe(sqlBuilder.BuildTable(new SqlTable(null, schema, tableName)));
 				found = tableColumns.ContainsKey(key);
 				if (found)
 				{
@@ -2441,7 +2441,7 @@ namespace GoogleSheets
 			found = !flag3;
 			if (found)
 			{
-				key = Util.Pe(sqlBuilder.BuildTable(new SqlTable(tableName)));
+				key = ErrorContext.Pe(sqlBuilder.BuildTable(new SqlTable(tableName)));
 				found = tableColumns.ContainsKey(key);
 				if (found)
 				{
@@ -2463,7 +2463,7 @@ namespace GoogleSheets
 				found = text5.Contains(";");
 				if (found)
 				{
-					string[] array2 = Util.aL(text5, true, ";");
+					string[] array2 = ErrorContext.aL(text5, true, ";");
 					found = (array2 != null);
 					if (found)
 					{
@@ -2485,14 +2485,14 @@ namespace GoogleSheets
 		{
 			bool result;
 			// An empty list means every comparison is allowed.
-			bool flag = Util.fY(comparisons);
+			bool flag = ErrorContext.fY(comparisons);
 			if (flag)
 			{
 				result = true;
 			}
 			else
 			{
-				string[] array = Util.ah(comparisons, true, ',');
+				string[] array = ErrorContext.ah(comparisons, true, ',');
 				string[] array2 = array;
 				for (int i = 0; i < array2.Length; i++)
 				{
@@ -2510,7 +2510,7 @@ namespace GoogleSheets
 		}
 		public static ComparisonType ParseComparisonType(string value)
 		{
-			bool flag = Util.YP(value, "<");
+			bool flag = ErrorContext.YP(value, "<");
 			ComparisonType result;
 			if (flag)
 			{
@@ -2518,77 +2518,77 @@ namespace GoogleSheets
 			}
 			else
 			{
-				flag = Util.YP(value, "<=");
+				flag = ErrorContext.YP(value, "<=");
 				if (flag)
 				{
 					result = ComparisonType.SMALLER_EQUAL;
 				}
 				else
 				{
-					flag = Util.YP(value, "=");
+					flag = ErrorContext.YP(value, "=");
 					if (flag)
 					{
 						result = ComparisonType.EQUAL;
 					}
 					else
 					{
-						flag = Util.YP(value, ">=");
+						flag = ErrorContext.YP(value, ">=");
 						if (flag)
 						{
 							result = ComparisonType.BIGGER_EQUAL;
 						}
 						else
 						{
-							flag = Util.YP(value, ">");
+							flag = ErrorContext.YP(value, ">");
 							if (flag)
 							{
 								result = ComparisonType.BIGGER;
 							}
 							else
 							{
-								flag = Util.YP(value, "!=");
+								flag = ErrorContext.YP(value, "!=");
 								if (flag)
 								{
 									result = ComparisonType.NOT_EQUAL;
 								}
 								else
 								{
-									flag = Util.YP(value, "LIKE");
+									flag = ErrorContext.YP(value, "LIKE");
 									if (flag)
 									{
 										result = ComparisonType.LIKE;
 									}
 									else
 									{
-										flag = Util.YP(value, "NOT_IN");
+										flag = ErrorContext.YP(value, "NOT_IN");
 										if (flag)
 										{
 											result = ComparisonType.NOT_IN;
 										}
 										else
 										{
-											flag = Util.YP(value, "CONTAINS");
+											flag = ErrorContext.YP(value, "CONTAINS");
 											if (flag)
 											{
 												result = ComparisonType.CONTAINS;
 											}
 											else
 											{
-												flag = Util.YP(value, "IN");
+												flag = ErrorContext.YP(value, "IN");
 												if (flag)
 												{
 													result = ComparisonType.IN;
 												}
 												else
 												{
-													flag = Util.YP(value, "IS");
+													flag = ErrorContext.YP(value, "IS");
 													if (flag)
 													{
 														result = ComparisonType.IS;
 													}
 													else
 													{
-														flag = Util.YP(value, "IS_NOT");
+														flag = ErrorContext.YP(value, "IS_NOT");
 														if (flag)
 														{
 															result = ComparisonType.IS_NOT;

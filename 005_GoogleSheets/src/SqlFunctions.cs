@@ -106,7 +106,7 @@ internal class CurrentTimestampFunction : FunctionBase, IFunction // Current_tim
     public override String Evaluate(String[] Params)
     {
         if (Params.Length > 0)
-            throw FunctionErrors.CreateException(Util.GetFunctionName(this), "No parameters are accepted.");
+            throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "No parameters are accepted.");
 
         String OuT = nowFormatter.Evaluate("", new String[0]);
         return (OuT);
@@ -175,18 +175,18 @@ internal class DateAddFunction : FunctionBase, IFunction // DateAdd() - done.
     public override String Evaluate(String[] Params)
     {
         if (Params.Length < 3)
-            throw FunctionErrors.CreateException(Util.GetFunctionName(this), "You must set one parameter.");
+            throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "You must set one parameter.");
 
         if (Params.Length > 4)
-            throw FunctionErrors.CreateException(Util.GetFunctionName(this), "You must set one parameter.");
+            throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "You must set one parameter.");
 
         int D = 0;
         try { D = Int32.Parse(Params[1]); }
-        catch (Exception OO) { throw FunctionErrors.CreateException(Util.GetFunctionName(this), "You must provide an integer. Provided [{0}].", Params[1]); }
+        catch (Exception OO) { throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "You must provide an integer. Provided [{0}].", Params[1]); }
 
         NumberFormatter z;
         try { z = NumberFormatter.d(Params[2]); }
-        catch (Exception OO) { throw FunctionErrors.CreateException(Util.GetFunctionName(this), "The value is not a valid datetime. Provided [{0}].", Params[2]); }
+        catch (Exception OO) { throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "The value is not a valid datetime. Provided [{0}].", Params[2]); }
         
         String dfmt = null;
         if (Params.Length > 3)
@@ -309,15 +309,15 @@ internal class DateDiffFunction : FunctionBase, IFunction // DateDiff() - done.
     public override String Evaluate(String[] Params)
     {
         if (Params.Length != 3)
-            throw FunctionErrors.CreateException(Util.GetFunctionName(this), "You must set three parameters.");
+            throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "You must set three parameters.");
 
         NumberFormatter z1;
         try { z1 = NumberFormatter.d(Params[1]); }
-        catch (Exception OO) { throw FunctionErrors.CreateException(Util.GetFunctionName(this), "The value is not a valid datetime. Provided [{0}].", Params[1]); }
+        catch (Exception OO) { throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "The value is not a valid datetime. Provided [{0}].", Params[1]); }
         
         NumberFormatter z2;
         try { z2 = NumberFormatter.d(Params[2]); }
-        catch (Exception OO) { throw FunctionErrors.CreateException(Util.GetFunctionName(this), "The value is not a valid datetime. Provided [{0}].", Params[2]); }
+        catch (Exception OO) { throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "The value is not a valid datetime. Provided [{0}].", Params[2]); }
 
         String Ls = Params[0] == null ? "" : Params[0].ToLower();
         int LW = -1;
@@ -383,17 +383,17 @@ internal class DateFromPartsFunction : FunctionBase, IFunction // DateFromParts(
     public override String Evaluate(String[] Params)
     {
         if (Params.Length != 3)
-            throw FunctionErrors.CreateException(Util.GetFunctionName(this), "You must set three parameters.");
+            throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "You must set three parameters.");
 
         int I, J, K;
         try { I = Int32.Parse(Params[0]); }
-        catch (Exception OO) { throw FunctionErrors.CreateException(Util.GetFunctionName(this), "Year is not a valid value."); }
+        catch (Exception OO) { throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "Year is not a valid value."); }
 
         try { J = Int32.Parse(Params[1]); }
-        catch (Exception OO) { throw FunctionErrors.CreateException(Util.GetFunctionName(this), "Month is not a valid value."); }
+        catch (Exception OO) { throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "Month is not a valid value."); }
 
         try { K = Int32.Parse(Params[2]); }
-        catch (Exception OO) { throw FunctionErrors.CreateException(Util.GetFunctionName(this), "Day is not a valid value."); }
+        catch (Exception OO) { throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "Day is not a valid value."); }
 
         String S = (new NumberFormatter(I, J, K)).g();
         return (S);
@@ -460,11 +460,11 @@ internal class DateNameFunction : FunctionBase, IFunction // DateName() - done.
     public override String Evaluate(String[] Params)
     {
         if (Params.Length != 2)
-            throw FunctionErrors.CreateException(Util.GetFunctionName(this), "Two parameters are required.");
+            throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "Two parameters are required.");
 
         if (Params[0] == null ||
             Params[0].Length <= 0)
-            throw FunctionErrors.CreateException(Util.GetFunctionName(this), "The date part cannot be null.");
+            throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "The date part cannot be null.");
 			
 		String DStr = Params[1];
         NumberFormatter Z;
@@ -474,7 +474,7 @@ internal class DateNameFunction : FunctionBase, IFunction // DateName() - done.
         }
         catch (Exception OO)
         {
-            throw FunctionErrors.CreateException(Util.GetFunctionName(this), "Invalid date-time string.");
+            throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "Invalid date-time string.");
         }
 
         int Ls = -1;
@@ -524,7 +524,7 @@ internal class DateNameFunction : FunctionBase, IFunction // DateName() - done.
         	OuT = Z.Mv("");
         	break;
         case 13: 
-        	throw FunctionErrors.CreateException(Util.GetFunctionName(this), "TZoffset is not yet supported."); 
+        	throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "TZoffset is not yet supported."); 
         default:
             throw new ParameterMissingException(FunctionErrors.B("Invalid date-part string."));
         }
@@ -596,14 +596,14 @@ internal class DatePartFunction : FunctionBase, IFunction // DatePart() - done.
     public override String Evaluate(String[] Params)
     {
         if (Params.Length < 2)
-            throw FunctionErrors.CreateException(Util.GetFunctionName(this), "You must set at least two parameters.");
+            throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "You must set at least two parameters.");
 
         if (Params.Length > 3)
-            throw FunctionErrors.CreateException(Util.GetFunctionName(this), "You can set at most three parameters.");
+            throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "You can set at most three parameters.");
 
         if (Params[0] == null ||
             Params[0].Length <= 0)
-            throw FunctionErrors.CreateException(Util.GetFunctionName(this), "The date part cannot be null.");
+            throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "The date part cannot be null.");
 
         String DStr = Params[1];
         String DFst = "";
@@ -618,7 +618,7 @@ internal class DatePartFunction : FunctionBase, IFunction // DatePart() - done.
         }
         catch (Exception OO)
         {
-            throw FunctionErrors.CreateException(Util.GetFunctionName(this), "Invalid date-time string.");
+            throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "Invalid date-time string.");
         }
 
         int Df = 7;
@@ -638,7 +638,7 @@ internal class DatePartFunction : FunctionBase, IFunction // DatePart() - done.
             EE = false;
         }
         if (!EE)
-            throw FunctionErrors.CreateException(Util.GetFunctionName(this), "The datefirst parameter must be an integer from 1 to 7.");
+            throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "The datefirst parameter must be an integer from 1 to 7.");
 
         Df = (Df % 7) + 1;
 
@@ -694,7 +694,7 @@ internal class DatePartFunction : FunctionBase, IFunction // DatePart() - done.
         	OuT = Dt.Mv("");
         	break;
         case 13: 
-        	throw FunctionErrors.CreateException(Util.GetFunctionName(this), "TZoffset is not yet supported."); 
+        	throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "TZoffset is not yet supported."); 
         case 14: 
         	OuT = "" + System.Globalization.CultureInfo.CurrentCulture.Calendar.GetWeekOfYear(Dt.fi(), System.Globalization.CalendarWeekRule.FirstDay, (DayOfWeek) (Df - 1));
         	break;
@@ -728,32 +728,32 @@ internal class DateTime2FromPartsFunction : FunctionBase, IFunction // DateTime2
     public override String Evaluate(String[] Params)
     {
         if (Params.Length != 8)
-            throw FunctionErrors.CreateException(Util.GetFunctionName(this), "Eight parameters are required.");
+            throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "Eight parameters are required.");
 
         int I, J, K, B, M, S, F, P;
         try { I = Int32.Parse(Params[0]); }
-        catch (Exception OO) { throw FunctionErrors.CreateException(Util.GetFunctionName(this), "Year is not a valid value."); }
+        catch (Exception OO) { throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "Year is not a valid value."); }
 
         try { J = Int32.Parse(Params[1]); }
-        catch (Exception OO) { throw FunctionErrors.CreateException(Util.GetFunctionName(this), "Month is not a valid value."); }
+        catch (Exception OO) { throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "Month is not a valid value."); }
 
         try { K = Int32.Parse(Params[2]); }
-        catch (Exception OO) { throw FunctionErrors.CreateException(Util.GetFunctionName(this), "Day is not a valid value."); }
+        catch (Exception OO) { throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "Day is not a valid value."); }
 
         try { B = Int32.Parse(Params[3]); }
-        catch (Exception OO) { throw FunctionErrors.CreateException(Util.GetFunctionName(this), "Hour is not a valid value."); }
+        catch (Exception OO) { throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "Hour is not a valid value."); }
 
         try { M = Int32.Parse(Params[4]); }
-        catch (Exception OO) { throw FunctionErrors.CreateException(Util.GetFunctionName(this), "Minutes is not a valid value."); }
+        catch (Exception OO) { throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "Minutes is not a valid value."); }
 
         try { S = Int32.Parse(Params[5]); }
-        catch (Exception OO) { throw FunctionErrors.CreateException(Util.GetFunctionName(this), "Seconds is not a valid value."); }
+        catch (Exception OO) { throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "Seconds is not a valid value."); }
 
         try { F = Int32.Parse(Params[6]); }
-        catch (Exception OO) { throw FunctionErrors.CreateException(Util.GetFunctionName(this), "Fraction is not valid."); }
+        catch (Exception OO) { throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "Fraction is not valid."); }
 
         try { P = Int32.Parse(Params[7]); }
-        catch (Exception OO) { throw FunctionErrors.CreateException(Util.GetFunctionName(this), "Precision parameter is not valid."); }
+        catch (Exception OO) { throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "Precision parameter is not valid."); }
 
         NumberFormatter LMN = new NumberFormatter(I, J, K, B, M, S);
         String OuT = LMN.Mv("yyyy-MM-dd HH:mm:ss");
@@ -800,29 +800,29 @@ internal class DateTimeFromPartsFunction : FunctionBase, IFunction // DateTimeFr
     public override String Evaluate(String[] Params)
     {
         if (Params.Length != 7)
-            throw FunctionErrors.CreateException(Util.GetFunctionName(this), "You must set seven parameters.");
+            throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "You must set seven parameters.");
 
         int I, J, K, B, M, S, F;
         try { I = Int32.Parse(Params[0]); }
-        catch (Exception OO) { throw FunctionErrors.CreateException(Util.GetFunctionName(this), "Year is not a valid value."); }
+        catch (Exception OO) { throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "Year is not a valid value."); }
 
         try { J = Int32.Parse(Params[1]); }
-        catch (Exception OO) { throw FunctionErrors.CreateException(Util.GetFunctionName(this), "Month is not a valid value."); }
+        catch (Exception OO) { throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "Month is not a valid value."); }
 
         try { K = Int32.Parse(Params[2]); }
-        catch (Exception OO) { throw FunctionErrors.CreateException(Util.GetFunctionName(this), "Day is not a valid value."); }
+        catch (Exception OO) { throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "Day is not a valid value."); }
 
         try { B = Int32.Parse(Params[3]); }
-        catch (Exception OO) { throw FunctionErrors.CreateException(Util.GetFunctionName(this), "Hour is not a valid value."); }
+        catch (Exception OO) { throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "Hour is not a valid value."); }
 
         try { M = Int32.Parse(Params[4]); }
-        catch (Exception OO) { throw FunctionErrors.CreateException(Util.GetFunctionName(this), "Minutes is not a valid value."); }
+        catch (Exception OO) { throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "Minutes is not a valid value."); }
 
         try { S = Int32.Parse(Params[5]); }
-        catch (Exception OO) { throw FunctionErrors.CreateException(Util.GetFunctionName(this), "Seconds is not a valid value."); }
+        catch (Exception OO) { throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "Seconds is not a valid value."); }
 
         try { F = Int32.Parse(Params[6]); }
-        catch (Exception OO) { throw FunctionErrors.CreateException(Util.GetFunctionName(this), "Milliseconds are not a valid value."); }
+        catch (Exception OO) { throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "Milliseconds are not a valid value."); }
 
         String OuT = (new NumberFormatter(I, J, K, B, M, S, F)).Mv("yyyy-MM-dd HH:mm:ss.fff");
         return (OuT);

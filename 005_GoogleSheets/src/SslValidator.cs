@@ -54,7 +54,7 @@ namespace GoogleSheets
 		  this.Config.ar("ssl:subject", this.subject);
 		  this.Config.ar("ssl:serialnum", this.serialNumber);				
 	  }
-	  if(!Util.fY(this.Config.HY("")) && BoolParser.IsTrue(this.Config.HY("")) && null != this.StatusCodes){
+	  if(!ErrorContext.fY(this.Config.HY("")) && BoolParser.IsTrue(this.Config.HY("")) && null != this.StatusCodes){
 		  int i = 0;
 		  for(;i < this.StatusCodes.R();i++){
 			  this.Config.ar("ssl:status#", (string)this.StatusCodes.s(i));
@@ -85,7 +85,7 @@ namespace GoogleSheets
     {
       try
       {
-        if (!Util.fY(logFile))
+        if (!ErrorContext.fY(logFile))
         {
 			LogWriter writer = LogWriter.ForFile(logFile);
 			if(null != writer){
@@ -93,8 +93,8 @@ namespace GoogleSheets
 				string message = "Certificate verification succeeded! User Authorized SSL Cert: [{0}] Server Cert: [{1}] Accepted: {2}";
 				string[] values = new string[3];
 				values[0] = sslCert;
-				values[1] = Util.aU(serverCert);
-				values[2] = Util.fx(accepted);
+				values[1] = ErrorContext.aU(serverCert);
+				values[2] = ErrorContext.fx(accepted);
 				writer.WriteFormat(level, message, values);
 			}
         }
@@ -113,7 +113,7 @@ namespace GoogleSheets
     {
       try
       {
-        if (!Util.fY(logFile))
+        if (!ErrorContext.fY(logFile))
         {
 			LogWriter writer = LogWriter.ForFile(logFile);
 			if(null != writer && null != certChain){
@@ -130,7 +130,7 @@ namespace GoogleSheets
 					} else {
 						builder.bH("Client Cert");
 					}
-					builder.bH(Util.KM("{0}: [{1}]\r\n", new string[]{string.Concat(i), Util.aU(certChain.ItemAt(i))}));
+					builder.bH(ErrorContext.KM("{0}: [{1}]\r\n", new string[]{string.Concat(i), ErrorContext.aU(certChain.ItemAt(i))}));
 				}
 				writer.WriteLine(5, builder.ToString());
 			}
@@ -223,7 +223,7 @@ namespace GoogleSheets
 			{
 				for (int j = 0; j < trustedKeys.GetCount(); j++)
 				{
-					if(Util.OD(serverCerts.ItemAt(i), trustedKeys.ItemAt(j))){
+					if(ErrorContext.OD(serverCerts.ItemAt(i), trustedKeys.ItemAt(j))){
 						SslValidator.LogVerificationSuccess(logFile, trusted, serverCert, true);
 						return true;
 					}
@@ -251,7 +251,7 @@ namespace GoogleSheets
 
     public void LogMessage(int level, string message) {
 	  try{
-			if(!Util.fY(this.Config.HY("showlog")) && BoolParser.IsTrue(this.Config.HY("showlog"))){
+			if(!ErrorContext.fY(this.Config.HY("showlog")) && BoolParser.IsTrue(this.Config.HY("showlog"))){
 				this.Config.ar("log#", message);
 			}
 		}catch(Exception){}
@@ -279,9 +279,9 @@ namespace GoogleSheets
 	  this.StatusCodes.Add(status);
 	  try {
 		  string logFile = this.Config.HY("logfile");
-		  if (!Util.fY(logFile)) {
+		  if (!ErrorContext.fY(logFile)) {
 			  LogWriter writer = LogWriter.ForFile(logFile);
-			  if (!Util.fY(this.Config.HY("connectionid"))) {
+			  if (!ErrorContext.fY(this.Config.HY("connectionid"))) {
 				  writer.WriteFormat(5, "[Connection {0}] [SSLStatus]: {1}", new string[] { this.Config.HY("connectionid"), status });
 			  } else {
 				  writer.WriteFormat(5, "[SSLStatus]: {1}", new string[] { this.Config.HY("connectionid"), status });

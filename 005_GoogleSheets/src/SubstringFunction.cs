@@ -14,7 +14,7 @@ namespace GoogleSheets
         {
             if (args == null || args.Length != 3)
             {
-                throw FunctionErrors.CreateException(Util.GetFunctionName(this), "You must set three parameters.", new object[0]);
+                throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "You must set three parameters.", new object[0]);
             }
             if (args[0] == null)
             {
@@ -52,7 +52,7 @@ namespace GoogleSheets
             }
             if (length < 0)
             {
-                throw FunctionErrors.CreateException(Util.GetFunctionName(this), "You must specify a positive number for the length.", new object[0]);
+                throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "You must specify a positive number for the length.", new object[0]);
             }
             // The third argument is an end index, capped at the string length; for "abcdef", start
             // 2, length 10 the end is min(6, 11) = 6, giving "bcdef".

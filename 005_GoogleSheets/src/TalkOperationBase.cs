@@ -22,14 +22,14 @@ namespace GoogleSheets
             session.r(TalkOperationBase.TalkPort);
             session.t(0);
             // timeout defaults to 60 seconds when the input is not given.
-            session.v(Util.YD(context.HY("timeout"), 60));
+            session.v(ErrorContext.YD(context.HY("timeout"), 60));
 
-            flag = Util.fY(context.HY("domain"));
+            flag = ErrorContext.fY(context.HY("domain"));
             if (!flag) {
               session.H(context.HY("domain"));
             }
             
-            flag = Util.fY(context.HY("firewall_server"));
+            flag = ErrorContext.fY(context.HY("firewall_server"));
             // All firewall settings apply only when firewall_server is set. A firewall_type other
             // than the four listed values leaves the type as it was.
             if (! flag) {
@@ -57,24 +57,24 @@ namespace GoogleSheets
                   }
                 }
               }
-              flag = Util.fY(context.HY("firewall_port"));
+              flag = ErrorContext.fY(context.HY("firewall_port"));
               if (! flag) {
                 // firewall_port is parsed by BoolParser.ToLong and cast to int; no range check is made
                 // here.
                 session.B((int) BoolParser.ToLong(context.HY("firewall_port")));
               }
-              flag = Util.fY(context.HY("firewall_user"));
+              flag = ErrorContext.fY(context.HY("firewall_user"));
               if (! flag) {
                 session.G(context.HY("firewall_user"));
               }
-              flag = Util.fY(context.HY("firewall_password"));
+              flag = ErrorContext.fY(context.HY("firewall_password"));
               if (! flag) {
                 session.J(context.HY("firewall_password"));
               }
             }
               
             recordFile = context.HY("recordtofile");
-            flag = Util.fY(recordFile);
+            flag = ErrorContext.fY(recordFile);
             if (! flag) {
                // The file name is placed inside double quotes with no escaping, so a name that
                // itself holds a quote would break the setting.

@@ -64,7 +64,7 @@ namespace GoogleSheets
                 for (index = 0; index < this.JsonReader.k(); index++) {
                   name = this.JsonReader.g(index);
                   value = this.JsonReader.h(index);
-                  if (!Util.fY(value))
+                  if (!ErrorContext.fY(value))
                   {
                     details.bH(" ").bH(name).bH(":").bH(value);
                   }
@@ -103,11 +103,11 @@ namespace GoogleSheets
               keys = map.F();
               while (keys.HS()) {
                 key = (string) keys.HQ();
-                builder.bH(Util.fk(key)).bH(":");
+                builder.bH(ErrorContext.fk(key)).bH(":");
                 item = map.O(key);
                 if (item is string) {
                   text = (string) item;
-                  builder.bH(Util.fk(text));
+                  builder.bH(ErrorContext.fk(text));
                 }
                 else if (item is bool || item is int || item is double) {
                   builder.bH(item);
@@ -122,7 +122,7 @@ namespace GoogleSheets
                   for (index = 0; index < list.R(); index ++) {
                     element = list.s(index);
                     if (element is string) {
-                      builder.bH(Util.fk((string) element));
+                      builder.bH(ErrorContext.fk((string) element));
                     }
                     else if (element is bool || element is int || element is double) {
                       builder.bH(element);

@@ -16,7 +16,7 @@ namespace GoogleSheets
             // parse.
             if (args.Length != 5)
             {
-                throw FunctionErrors.CreateException(Util.GetFunctionName(this), "You must set five parameters.", new object[0]);
+                throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "You must set five parameters.", new object[0]);
             }
             int hour;
             try
@@ -25,7 +25,7 @@ namespace GoogleSheets
             }
             catch (Exception)
             {
-                throw FunctionErrors.CreateException(Util.GetFunctionName(this), "Hour is not a valid value.", new object[0]);
+                throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "Hour is not a valid value.", new object[0]);
             }
             int minute;
             try
@@ -34,7 +34,7 @@ namespace GoogleSheets
             }
             catch (Exception)
             {
-                throw FunctionErrors.CreateException(Util.GetFunctionName(this), "Minutes is not a valid value.", new object[0]);
+                throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "Minutes is not a valid value.", new object[0]);
             }
             int seconds;
             try
@@ -43,7 +43,7 @@ namespace GoogleSheets
             }
             catch (Exception)
             {
-                throw FunctionErrors.CreateException(Util.GetFunctionName(this), "Seconds is not a valid value.", new object[0]);
+                throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "Seconds is not a valid value.", new object[0]);
             }
             int fractions;
             try
@@ -52,7 +52,7 @@ namespace GoogleSheets
             }
             catch (Exception)
             {
-                throw FunctionErrors.CreateException(Util.GetFunctionName(this), "Fraction is not valid.", new object[0]);
+                throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "Fraction is not valid.", new object[0]);
             }
             int precision;
             try
@@ -61,26 +61,26 @@ namespace GoogleSheets
             }
             catch (Exception)
             {
-                throw FunctionErrors.CreateException(Util.GetFunctionName(this), "Precision parameter is not valid.", new object[0]);
+                throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "Precision parameter is not valid.", new object[0]);
             }
             // Range checks run only after all five parts parse, so a parse error is reported
             // before any range error.
             if (hour < 0 || hour > 23)
             {
-                throw new ApiException(Util.GetFunctionName(this), "Value of hour does not fall into the valid range.");
+                throw new ApiException(ErrorContext.GetFunctionName(this), "Value of hour does not fall into the valid range.");
             }
             if (minute < 0 || minute > 59)
             {
-                throw new ApiException(Util.GetFunctionName(this), "Value of minute does not fall into the valid range.");
+                throw new ApiException(ErrorContext.GetFunctionName(this), "Value of minute does not fall into the valid range.");
             }
             if (seconds < 0 || seconds > 59)
             {
-                throw new ApiException(Util.GetFunctionName(this), "Value of seconds does not fall into the valid range.");
+                throw new ApiException(ErrorContext.GetFunctionName(this), "Value of seconds does not fall into the valid range.");
             }
             // Fractions get no range check; only precision is limited to 0 through 7.
             if (precision < 0 || precision > 7)
             {
-                throw new ApiException(Util.GetFunctionName(this), "Value of precision does not fall into the valid range.");
+                throw new ApiException(ErrorContext.GetFunctionName(this), "Value of precision does not fall into the valid range.");
             }
             // Parts are not zero-padded; hour 9, minute 5, second 3 gives "9:5:3".
             string result = hour + ":" + minute + ":" + seconds;

@@ -25,9 +25,9 @@ internal sealed class Tokenizer
    * @param options tokenizer options
    */
   public Tokenizer(String expression, int options) {
-    // The expression passes through Util.fb before any reads; HasMoreInput also checks it
-    // with Util.fY before taking its length.
-    this.expression = Util.fb(expression);
+    // The expression passes through ErrorContext.fb before any reads; HasMoreInput also checks it
+    // with ErrorContext.fY before taking its length.
+    this.expression = ErrorContext.fb(expression);
     position = 0;
     tokenType = -1;
     this.options = options;
@@ -39,7 +39,7 @@ internal sealed class Tokenizer
    * @return true if the end of the string has not been reached
    */
   public bool HasMoreInput() {
-    return !Util.fY(expression) && position < expression.Length;
+    return !ErrorContext.fY(expression) && position < expression.Length;
 
   }
 

@@ -13,7 +13,7 @@ namespace GoogleSheets
             // A null args array throws NullReferenceException here, not a function error.
             if (args.Length != 1)
             {
-                throw FunctionErrors.CreateException(Util.GetFunctionName(this), "You must set one parameter.", new object[0]);
+                throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "You must set one parameter.", new object[0]);
             }
             // The shared static evaluator takes the value with an empty option list; trimming is
             // done there.

@@ -68,7 +68,7 @@ namespace GoogleSheets {
 
     public void SetCulture(String culture) {
 
-      if (Util.fY(culture)) {
+      if (ErrorContext.fY(culture)) {
         cultureName = CultureInfo.InvariantCulture.ToString();
       } else {
         cultureName = culture;
@@ -87,7 +87,7 @@ namespace GoogleSheets {
     public String InferType(String value) {
 
       // Null or empty values change nothing, so a column of only empty cells stays "unknown".
-      if (!Util.fY(value)) {
+      if (!ErrorContext.fY(value)) {
 
         if (trackLength && value.Length > maxLength)
           maxLength = value.Length;
@@ -331,14 +331,14 @@ namespace GoogleSheets {
             try {
               NumberFormatter parsed = null;
 
-              CultureInfo culture = !Util.fY(cultureName) ? CultureInfo.GetCultureInfo(cultureName) : CultureInfo.InvariantCulture;
+              CultureInfo culture = !ErrorContext.fY(cultureName) ? CultureInfo.GetCultureInfo(cultureName) : CultureInfo.InvariantCulture;
 
               parsed = formatter.q(value, format, false, true, true, culture, true);
 
               if (checkLeadingText) {
                 // Checked only for the first parsed value: text before the first comma that
-                // Util.ao accepts rules out both date types.
-                if (value.IndexOf(',') > 0 && Util.ao(value.Substring(0, value.IndexOf(',')))) {
+                // ErrorContext.ao accepts rules out both date types.
+                if (value.IndexOf(',') > 0 && ErrorContext.ao(value.Substring(0, value.IndexOf(',')))) {
                   isDate = false;
                   isDateTime = false;
                 }
@@ -359,7 +359,7 @@ namespace GoogleSheets {
           }
         } else {
 
-          CultureInfo culture = !Util.fY(cultureName) ? CultureInfo.GetCultureInfo(cultureName) : CultureInfo.InvariantCulture;
+          CultureInfo culture = !ErrorContext.fY(cultureName) ? CultureInfo.GetCultureInfo(cultureName) : CultureInfo.InvariantCulture;
           DateTime parsedDate;
 
           if (DateTime.TryParse(value, culture, DateTimeStyles.AssumeLocal, out parsedDate)) {
@@ -370,7 +370,7 @@ namespace GoogleSheets {
             }
 
             if (checkLeadingText) {
-              if (value.IndexOf(',') > 0 && Util.ao(value.Substring(0, value.IndexOf(',')))) {
+              if (value.IndexOf(',') > 0 && ErrorContext.ao(value.Substring(0, value.IndexOf(',')))) {
                 isDate = false;
                 isDateTime = false;
               }

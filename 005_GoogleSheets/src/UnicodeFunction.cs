@@ -12,7 +12,7 @@ namespace GoogleSheets
         {
             if (args.Length != 1)
             {
-                throw FunctionErrors.CreateException(Util.GetFunctionName(this), "You must set one parameter.", new object[0]);
+                throw FunctionErrors.CreateException(ErrorContext.GetFunctionName(this), "You must set one parameter.", new object[0]);
             }
             // Null and empty input both return "0" instead of an error.
             if (string.IsNullOrEmpty(args[0]))

@@ -13,7 +13,7 @@ namespace GoogleSheets
 
         public void Execute(IRequestContext context)
         {
-            if (Util.s()) Util.OU(context, null);
+            if (ErrorContext.s()) ErrorContext.OU(context, null);
             Config = context;
 
             // The edit url
@@ -28,7 +28,7 @@ namespace GoogleSheets
             // the new cell value
             string value = context.HY("value");
 
-            if (Util.fY(value))
+            if (ErrorContext.fY(value))
             {
                 throw ApiErrorFactory.Create("UpdateCellException", "No value specified for row {0} and column {1}", row, column);
             }
@@ -52,21 +52,21 @@ namespace GoogleSheets
             string feedLink = context.HY("feedlink");
 
             // use specified listfeed
-            if (!Util.fY(cellsFeed))
+            if (!ErrorContext.fY(cellsFeed))
             {
                 editUrl = cellsFeed;
             }
-            else if (!Util.fY(worksheetId))
+            else if (!ErrorContext.fY(worksheetId))
             {
                 editUrl = worksheetId.Replace("/worksheets/", "/cells/") + "/private/full";
             }
             else
             {
-                if (!Util.fY(sheetName) && (!Util.fY(name) || !Util.fY(feedLink)))
+                if (!ErrorContext.fY(sheetName) && (!ErrorContext.fY(name) || !ErrorContext.fY(feedLink)))
                 {
                     // Otherwise get spreadsheets, worksheets and search the required one from them
                     editUrl = LoadWorksheetInfo(context, token);
-                    if (Util.fY(editUrl))
+                    if (ErrorContext.fY(editUrl))
                         throw ApiErrorFactory.Create("UpdateCellException", "The specified spreadsheet or worksheet cannot be found.");
                 }
                 else
@@ -90,7 +90,7 @@ namespace GoogleSheets
             }
             catch (ApiException ex)
             {
-                if (!Util.fY(response))
+                if (!ErrorContext.fY(response))
                 {
                     throw new ParameterMissingException(response);
                 }

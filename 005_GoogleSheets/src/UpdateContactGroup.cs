@@ -14,8 +14,8 @@ namespace GoogleSheets
       int index;
       string propertyName,propertyValue;
       ExtendedPropertyType propertyType;
-      if(Util.s())
-         Util.OU(context,null);
+      if(ErrorContext.s())
+         ErrorContext.OU(context,null);
 
       // parse input
       agt=context;
@@ -26,7 +26,7 @@ namespace GoogleSheets
       // The group is fetched through its edit link first; an empty response is treated as not
       // found.
       string response=SendRequestWithVersion(GoogleServiceBase.GetAction,null,authToken,editLink,"3.0");
-      if(Util.fY(response))
+      if(ErrorContext.fY(response))
         throw ApiErrorFactory.Create("ContactGroupUpdateException","The contact group specified cannot be found.");
 
       Reader=new FeedCacheSettings();
@@ -40,7 +40,7 @@ namespace GoogleSheets
       ObjectMap headers=new ObjectMap();
       // A given etag makes the update fail if the group changed since it was read; without one,
       // "*" matches any version and the update overwrites.
-      if(!Util.fY(etag))
+      if(!ErrorContext.fY(etag))
       {
         headers.p("If-Match",etag);
       }//if

@@ -13,7 +13,7 @@ namespace GoogleSheets
 
         public void Execute(IRequestContext context)
         {
-            if (Util.s()) Util.OU(context, null);
+            if (ErrorContext.s()) ErrorContext.OU(context, null);
             Config = context;
 
             int columnCount = context.Ha("col");
@@ -35,13 +35,13 @@ namespace GoogleSheets
                 ObjectMap cell = new ObjectMap();
                 cell.p("col", context.aS("col", i));
                 cell.p("row", context.aS("row", i));
-                cell.p("value", Util.YI(context.aS("value", i), ""));
+                cell.p("value", ErrorContext.YI(context.aS("value", i), ""));
                 cells.Add(cell);
 
                 // Work out the maximum row number
-                if (maxRow < Util.YD(context.aS("row", i), 0))
+                if (maxRow < ErrorContext.YD(context.aS("row", i), 0))
                 {
-                    maxRow = Util.YD(context.aS("row", i), 0);
+                    maxRow = ErrorContext.YD(context.aS("row", i), 0);
                 }
             }
 
@@ -67,21 +67,21 @@ namespace GoogleSheets
             string feedLink = context.HY("feedlink");
 
             // use specified listfeed
-            if (!Util.fY(cellsFeed))
+            if (!ErrorContext.fY(cellsFeed))
             {
                 feedUrl = cellsFeed;
             }
-            else if (!Util.fY(worksheetId))
+            else if (!ErrorContext.fY(worksheetId))
             {
                 feedUrl = worksheetId.Replace("/worksheets/", "/cells/") + "/private/full";
             }
             else
             {
-                if (!Util.fY(sheetName) && (!Util.fY(name) || !Util.fY(feedLink)))
+                if (!ErrorContext.fY(sheetName) && (!ErrorContext.fY(name) || !ErrorContext.fY(feedLink)))
                 {
                     // Otherwise get spreadsheets, worksheets and search the required one from them
                     feedUrl = LoadWorksheetInfo(context, token);
-                    if (Util.fY(feedUrl))
+                    if (ErrorContext.fY(feedUrl))
                         throw new ParameterMissingException("Specified spreadsheet or worksheet was not found. Please check the spreadsheet name and worksheet name, then try this again.");
                 }
                 else
@@ -91,11 +91,11 @@ namespace GoogleSheets
             }
 
             // Test if the worksheet needs to be expanded
-            if (this.RowCount != null && this.ColumnCount != null && EditUrl != null && maxRow > Util.YD(this.RowCount, 0))
+            if (this.RowCount != null && this.ColumnCount != null && EditUrl != null && maxRow > ErrorContext.YD(this.RowCount, 0))
             {
                 try
                 {
-                    string worksheetXml = BuildWorksheetXml(sheetName, Util.fP(maxRow), this.ColumnCount);
+                    string worksheetXml = BuildWorksheetXml(sheetName, ErrorContext.fP(maxRow), this.ColumnCount);
                     ObjectMap headers = new ObjectMap();
                     headers.p("If-Match", "*");
                     string resizeResponse = this.SendRequestWithHeadersVersion(GoogleServiceBase.UpdateAction, worksheetXml, token, EditUrl, headers, "3.0");
@@ -120,7 +120,7 @@ namespace GoogleSheets
             }
             catch (ApiException ex)
             {
-                if (!Util.fY(response))
+                if (!ErrorContext.fY(response))
                 {
                     throw new ParameterMissingException(response);
                 }

@@ -36,12 +36,12 @@ namespace GoogleSheets
             string fieldName;
             ObjectMap headers;
 
-            // When Util.s() is true, Util.OU is called with the context before any
+            // When ErrorContext.s() is true, ErrorContext.OU is called with the context before any
             // request is made.
-            flag = !Util.s();
+            flag = !ErrorContext.s();
             if (!flag)
             {
-                Util.OU(context, null);
+                ErrorContext.OU(context, null);
             }
 
             this.agt = context;
@@ -58,7 +58,7 @@ namespace GoogleSheets
             
             // A supplied rowlink wins over row, name, sheetname and id, and skips the lookup
             // request entirely.
-            flag = Util.fY(rowLink);
+            flag = ErrorContext.fY(rowLink);
             if (!flag)
             {
                 editLink = rowLink;
@@ -67,13 +67,13 @@ namespace GoogleSheets
             {
                 // Throws unless row is set and either id, or both name and sheetname, are set; row
                 // alone is not enough.
-                flag = Util.fY(row) || (Util.fY(id) && (Util.fY(name) || Util.fY(sheetName)));
+                flag = ErrorContext.fY(row) || (ErrorContext.fY(id) && (ErrorContext.fY(name) || ErrorContext.fY(sheetName)));
                 if (!flag)
                 {
                     // An empty link back from the lookup means the spreadsheet, worksheet or row
                     // did not resolve, so it is reported as not found rather than sent.
                     editLink = this.GetRowEditLink(context, authToken);
-                    flag = !Util.fY(editLink);
+                    flag = !ErrorContext.fY(editLink);
                     if (!flag)
                     {
                         throw new ParameterMissingException("Specified spreadsheet, worksheet or row was not found.");
@@ -99,7 +99,7 @@ namespace GoogleSheets
                 
                 // response is still null here because the assignment never completed, so the
                 // second branch is the one that runs.
-                flag = Util.fY(response);
+                flag = ErrorContext.fY(response);
                 if (!flag)
                 {
                     throw new ParameterMissingException(response);
@@ -203,7 +203,7 @@ namespace GoogleSheets
                 
                 // Without an etag, If-Match "*" lets the update overwrite whatever version the row
                 // holds now; with one, the update applies only to that version.
-                flag = !Util.fY(context.HY("etag"));
+                flag = !ErrorContext.fY(context.HY("etag"));
                 if (!flag)
                 {
                     headers.p((object)"If-Match", (object)"*");
@@ -219,7 +219,7 @@ namespace GoogleSheets
             {
                 error = ex;
                 
-                flag = Util.fY(response);
+                flag = ErrorContext.fY(response);
                 if (!flag)
                 {
                     throw new ParameterMissingException(response);

@@ -13,8 +13,8 @@ namespace GoogleSheets
       /// </summary>
       public void Execute(IRequestContext context)
       {
-         if (Util.s())
-            Util.OU(context, null);
+         if (ErrorContext.s())
+            ErrorContext.OU(context, null);
          
          agt = context;
          
@@ -25,7 +25,7 @@ namespace GoogleSheets
          String taskId = context.HY("taskid");
 
          // Input validation.
-         if (Util.fY(taskListId) || Util.fY(taskId))
+         if (ErrorContext.fY(taskListId) || ErrorContext.fY(taskId))
             throw new ParameterMissingException("The 'tasklistid' and 'taskid' parameter must be specified.");
          
          // The path becomes lists/{tasklistid}/tasks/{taskid}, for example lists/abc/tasks/t1.
@@ -69,7 +69,7 @@ namespace GoogleSheets
             response = SendRequestWithBody(GoogleServiceBase.UpdateAction, json, authToken, url, null, null, TasksApiBase.JsonMediaType);
          }
          catch (ApiException ex) {
-            if (!Util.fY(response)) {
+            if (!ErrorContext.fY(response)) {
                throw new ParameterMissingException(response);
             }
 

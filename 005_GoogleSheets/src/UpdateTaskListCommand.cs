@@ -13,8 +13,8 @@ namespace GoogleSheets
       /// </summary>
       public void Execute(IRequestContext context)
       {
-         if (Util.s())
-            Util.OU(context, null);
+         if (ErrorContext.s())
+            ErrorContext.OU(context, null);
          
          agt = context;
          
@@ -23,7 +23,7 @@ namespace GoogleSheets
          String id = context.HY("id");
 
          // Input validation.
-         if (Util.fY(id))
+         if (ErrorContext.fY(id))
             throw new ParameterMissingException("The 'id' parameter must be specified.");
          
          // The path becomes users/@me/lists/{id}, the same path used by get and delete.
@@ -47,7 +47,7 @@ namespace GoogleSheets
             response = SendRequestWithBody(GoogleServiceBase.UpdateAction, json, authToken, url, null, null, TasksApiBase.JsonMediaType);
          }
          catch (ApiException ex) {
-            if (!Util.fY(response)) {
+            if (!ErrorContext.fY(response)) {
                throw new ParameterMissingException(response);
             }
 

@@ -46,7 +46,7 @@ namespace GoogleSheets {
     }
  
     public Utf8ByteBuffer AppendString(String text) {
-      return AppendBytes(Util.KL(text, encoding));
+      return AppendBytes(ErrorContext.KL(text, encoding));
     }
 
     public Utf8ByteBuffer AppendBytes(byte[] data) {
@@ -150,7 +150,7 @@ namespace GoogleSheets {
       
       } while ((++offset) < length);
 
-      String text = Util.h(buffer, 0, length - trimmed, "utf-8");
+      String text = ErrorContext.h(buffer, 0, length - trimmed, "utf-8");
 
       // Removes the decoded bytes and leaves only the trimmed tail in the buffer.
       RemoveRange(0, length - trimmed);
@@ -164,7 +164,7 @@ namespace GoogleSheets {
     }
 
     public String ToEncodedString() {
-      String text = Util.h(buffer, 0, length, encoding);
+      String text = ErrorContext.h(buffer, 0, length, encoding);
       return text;
     }
   }

@@ -11,10 +11,10 @@ namespace GoogleSheets
 
 		public void Execute(IRequestContext context)
 		{
-			bool flag = !Util.s();
+			bool flag = !ErrorContext.s();
 			if (!flag)
 			{
-				Util.OU(context, null);
+				ErrorContext.OU(context, null);
 			}
 			agt = context;
 			HttpClientSettings settings = new HttpClientSettings(context.lG());
@@ -30,26 +30,26 @@ namespace GoogleSheets
 			//Build the query string for the web service to search.
 			TextBuilder url = new TextBuilder();
 			url.bH("http://ajax.googleapis.com/ajax/services/search/web?");
-			url.bH("v=1.0&q=" + Util.fV(context.HY("search")));
+			url.bH("v=1.0&q=" + ErrorContext.fV(context.HY("search")));
 			// The results size is lowercased and appended without URL encoding.
 			url.bH("&rsz=" + context.HY("results").ToLower());
 			string start = context.HY("start");
-			flag = Util.fY(start);
+			flag = ErrorContext.fY(start);
 			if (!flag)
 			{
-				url.bH("&start=" + Util.fV(start));
+				url.bH("&start=" + ErrorContext.fV(start));
 			}
 			string safeSearch = context.HY("safesearch");
-			flag = Util.fY(safeSearch);
+			flag = ErrorContext.fY(safeSearch);
 			if (!flag)
 			{
 				url.bH("&safe=" + safeSearch.ToLower());
 			}
 			string apiKey = context.HY("apikey");
-			flag = Util.fY(context.HY("apikey"));
+			flag = ErrorContext.fY(context.HY("apikey"));
 			if (!flag)
 			{
-				url.bH("&key=" + Util.fV(apiKey));
+				url.bH("&key=" + ErrorContext.fV(apiKey));
 			}
 			settings.bJ(url.ToString());
 			HttpRequest request = new HttpRequest(settings);

@@ -19,7 +19,7 @@ namespace GoogleSheets
 		public string ToXml()
 		{
 			string result;
-			bool flag = Util.IsNullOrEmpty(this.url);
+			bool flag = ErrorContext.IsNullOrEmpty(this.url);
 			if (flag)
 			{
 				result = "";

@@ -24,11 +24,11 @@ namespace GoogleSheets.Tests {
 		internal static DataConnectionCore Connect(LocalSheetsServer server, params string[] more) {
 			DataConnectionCore connection = new DataConnectionCore("net48");
 			System.Collections.Hashtable settings = new System.Collections.Hashtable();
-			settings[Util.SpacelessNormalize("OAuthAccessToken")] = "test-token";
-			settings[Util.SpacelessNormalize("ProxyServer")] = "127.0.0.1";
-			settings[Util.SpacelessNormalize("ProxyPort")] = server.Port.ToString();
-			settings[Util.SpacelessNormalize("SSLServerCert")] = server.Thumbprint;
-			for (int i = 0; i + 1 < more.Length; i += 2) if (more[i + 1] != null) settings[Util.SpacelessNormalize(more[i])] = more[i + 1];
+			settings[ErrorContext.SpacelessNormalize("OAuthAccessToken")] = "test-token";
+			settings[ErrorContext.SpacelessNormalize("ProxyServer")] = "127.0.0.1";
+			settings[ErrorContext.SpacelessNormalize("ProxyPort")] = server.Port.ToString();
+			settings[ErrorContext.SpacelessNormalize("SSLServerCert")] = server.Thumbprint;
+			for (int i = 0; i + 1 < more.Length; i += 2) if (more[i + 1] != null) settings[ErrorContext.SpacelessNormalize(more[i])] = more[i + 1];
 			connection.SetConnectionPropertyProvider(settings);
 			return connection;
 		}

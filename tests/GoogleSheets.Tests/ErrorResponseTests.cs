@@ -9,7 +9,7 @@ namespace GoogleSheets.Tests {
 	public class ErrorResponseTests {
 		private static ApiException Read(params string[] pathsAndValues) {
 			Item settings = new Item();
-			Util.R(settings, new[] { "/json/error/message", "/json/error/status" }, new[] { "/json/error/code" }, new[] { "/json/error/code" }, new[] { "429" }, "EQUALS", null, null, "json");
+			ErrorContext.R(settings, new[] { "/json/error/message", "/json/error/status" }, new[] { "/json/error/code" }, new[] { "/json/error/code" }, new[] { "429" }, "EQUALS", null, null, "json");
 			ErrorResponseParser parser = new ErrorResponseParser(new RequestContext(settings));
 			// The response reader marks the element the error paths share (/json/error) as it
 			// opens, then hands over each value with its path.

@@ -18,7 +18,7 @@ namespace GoogleSheets.Tests {
 		private static SimpleDataHandler Feed(string json, int chunk, string[] repeatPaths, out RequestContext context) {
 			Item settings = new Item();
 			foreach (string path in repeatPaths) settings.YT("repeatelementxpath#", path);
-			Util.R(settings, new[] { "/json/error/message", "/json/error/status" }, new[] { "/json/error/code" }, new[] { "/json/error/code" }, new[] { "429" }, "EQUALS", null, null, "json");
+			ErrorContext.R(settings, new[] { "/json/error/message", "/json/error/status" }, new[] { "/json/error/code" }, new[] { "/json/error/code" }, new[] { "429" }, "EQUALS", null, null, "json");
 			context = new RequestContext(settings);
 			SimpleDataHandler writer = new SimpleDataHandler(context);
 			writer.Initialize(context);
@@ -80,7 +80,7 @@ namespace GoogleSheets.Tests {
 			settings.YT("aggregatename#", "tags");
 			settings.YT("aggregatepath#", "/json/files/owner");
 			settings.YT("aggregatename#", "owner");
-			Util.R(settings, new[] { "/json/error/message" }, new[] { "/json/error/code" }, new[] { "/json/error/code" }, new[] { "429" }, "EQUALS", null, null, "json");
+			ErrorContext.R(settings, new[] { "/json/error/message" }, new[] { "/json/error/code" }, new[] { "/json/error/code" }, new[] { "429" }, "EQUALS", null, null, "json");
 			RequestContext context = new RequestContext(settings);
 			AggregateDataHandler writer = new AggregateDataHandler(context);
 			writer.Initialize(context);

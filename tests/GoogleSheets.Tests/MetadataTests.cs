@@ -16,7 +16,7 @@ namespace GoogleSheets.Tests {
 		private static DataTable Query(string sql, string table) {
 			DataConnectionCore connection = new DataConnectionCore("net48");
 			System.Collections.Hashtable settings = new System.Collections.Hashtable();
-			settings[Util.SpacelessNormalize("OAuthAccessToken")] = "test-token";
+			settings[ErrorContext.SpacelessNormalize("OAuthAccessToken")] = "test-token";
 			connection.SetConnectionPropertyProvider(settings);
 			Connection engine = new Connection(connection, connection.GetDataAccess(), TimeZoneOption.Default);
 			Statement statement = engine.GetStatementFactory().CreateStatement(engine, (int)CommandType.Text, sql);

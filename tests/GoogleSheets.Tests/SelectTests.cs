@@ -29,11 +29,11 @@ namespace GoogleSheets.Tests {
 				target.StartsWith("/v4/spreadsheets/1Budgetxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxx?") ? Spreadsheet : null)) {
 				DataConnectionCore connection = new DataConnectionCore("net48");
 				System.Collections.Hashtable settings = new System.Collections.Hashtable();
-				settings[Util.SpacelessNormalize("OAuthAccessToken")] = "test-token";
-				settings[Util.SpacelessNormalize("Spreadsheet")] = "1Budgetxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxx";
-				settings[Util.SpacelessNormalize("ProxyServer")] = "127.0.0.1";
-				settings[Util.SpacelessNormalize("ProxyPort")] = server.Port.ToString();
-				settings[Util.SpacelessNormalize("SSLServerCert")] = server.Thumbprint;
+				settings[ErrorContext.SpacelessNormalize("OAuthAccessToken")] = "test-token";
+				settings[ErrorContext.SpacelessNormalize("Spreadsheet")] = "1Budgetxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxx";
+				settings[ErrorContext.SpacelessNormalize("ProxyServer")] = "127.0.0.1";
+				settings[ErrorContext.SpacelessNormalize("ProxyPort")] = server.Port.ToString();
+				settings[ErrorContext.SpacelessNormalize("SSLServerCert")] = server.Thumbprint;
 				connection.SetConnectionPropertyProvider(settings);
 				Connection engine = new Connection(connection, connection.GetDataAccess(), TimeZoneOption.Default);
 				Statement statement = engine.GetStatementFactory().CreateStatement(engine, (int)CommandType.Text, "SELECT * FROM [Budget_Sheet1]");
@@ -73,11 +73,11 @@ namespace GoogleSheets.Tests {
 			using (LocalSheetsServer server = new LocalSheetsServer(target => target.StartsWith("/v4/spreadsheets/1Budgetxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxx?") ? Spreadsheet : null)) {
 				DataConnectionCore connection = new DataConnectionCore("net48");
 				System.Collections.Hashtable settings = new System.Collections.Hashtable();
-				settings[Util.SpacelessNormalize("OAuthAccessToken")] = "test-token";
-				settings[Util.SpacelessNormalize("Spreadsheet")] = "1Budgetxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxx";
-				settings[Util.SpacelessNormalize("ProxyServer")] = "127.0.0.1";
-				settings[Util.SpacelessNormalize("ProxyPort")] = server.Port.ToString();
-				settings[Util.SpacelessNormalize("SSLServerCert")] = server.Thumbprint;
+				settings[ErrorContext.SpacelessNormalize("OAuthAccessToken")] = "test-token";
+				settings[ErrorContext.SpacelessNormalize("Spreadsheet")] = "1Budgetxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxxx";
+				settings[ErrorContext.SpacelessNormalize("ProxyServer")] = "127.0.0.1";
+				settings[ErrorContext.SpacelessNormalize("ProxyPort")] = server.Port.ToString();
+				settings[ErrorContext.SpacelessNormalize("SSLServerCert")] = server.Thumbprint;
 				connection.SetConnectionPropertyProvider(settings);
 				Connection engine = new Connection(connection, connection.GetDataAccess(), TimeZoneOption.Default);
 				Statement statement = engine.GetStatementFactory().CreateStatement(engine, (int)CommandType.Text, "SELECT * FROM [Sheets]");

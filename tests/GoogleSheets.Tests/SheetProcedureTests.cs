@@ -16,7 +16,7 @@ namespace GoogleSheets.Tests {
 		/// <summary>Runs a sheet procedure on its inputs (name, value pairs), with the error paths the Sheets operations register, and gives the body it posted, without spaces.</summary>
 		private static string Posted(LocalSheetsServer server, IApiMethod action, params string[] inputs) {
 			Item settings = new Item();
-			Util.R(settings, new[] { "/json/error/message", "/json/error/status" }, new[] { "/json/error/code" }, new[] { "/json/error/code" }, new[] { "429" }, "EQUALS", null, null, "json");
+			ErrorContext.R(settings, new[] { "/json/error/message", "/json/error/status" }, new[] { "/json/error/code" }, new[] { "/json/error/code" }, new[] { "429" }, "EQUALS", null, null, "json");
 			settings.YT("ProxyServer", "127.0.0.1");
 			settings.YT("ProxyPort", server.Port.ToString());
 			settings.YT("SSLServerCert", server.Thumbprint);

@@ -196,8 +196,8 @@ namespace GoogleSheets {
 		internal string ConfigImplementation(ConfigRequest request) {
 			DbConnectionStringBuilder written = new DbConnectionStringBuilder();
 			foreach (KeyValuePair<string, string> pair in request.Pairs) {
-				connectionProperties[Util.SpacelessNormalize(pair.Key)] = pair.Value;
-				if (connectionHandle != null) connectionHandle.SetConnectionProperty(Util.SpacelessNormalize(pair.Key), pair.Value);
+				connectionProperties[ErrorContext.SpacelessNormalize(pair.Key)] = pair.Value;
+				if (connectionHandle != null) connectionHandle.SetConnectionProperty(ErrorContext.SpacelessNormalize(pair.Key), pair.Value);
 				written[pair.Key] = pair.Value;
 			}
 			return written.ConnectionString;
@@ -209,23 +209,23 @@ namespace GoogleSheets {
 			ConnectionHandle connection = DataConnection;
 			string r0 = Restriction(restrictions, 0), r1 = Restriction(restrictions, 1), r2 = Restriction(restrictions, 2);
 			DataTable table = new DataTable(collection);
-			if (Util.EqualsIC(collection, SchemaCollections.MetaDataCollections)) {
+			if (ErrorContext.EqualsIC(collection, SchemaCollections.MetaDataCollections)) {
 				table.Columns.Add("CollectionName"); table.Columns.Add("NumberOfRestrictions", typeof(int)); table.Columns.Add("NumberOfIdentifierParts", typeof(int));
 				foreach (string name in new string[] { SchemaCollections.MetaDataCollections, SchemaCollections.Tables, SchemaCollections.Views, SchemaCollections.Columns, SchemaCollections.Procedures, SchemaCollections.ProcedureParameters })
 					table.Rows.Add(name, name == SchemaCollections.MetaDataCollections ? 0 : 3, 3);
-			} else if (Util.EqualsIC(collection, SchemaCollections.Tables) || Util.EqualsIC(collection, SchemaCollections.Views)) {
+			} else if (ErrorContext.EqualsIC(collection, SchemaCollections.Tables) || ErrorContext.EqualsIC(collection, SchemaCollections.Views)) {
 				table.Columns.Add("TABLE_CATALOG"); table.Columns.Add("TABLE_SCHEMA"); table.Columns.Add("TABLE_NAME"); table.Columns.Add("TABLE_TYPE"); table.Columns.Add("DESCRIPTION");
-				TableInfo[] tables = Util.EqualsIC(collection, SchemaCollections.Tables) ? connection.GetTables(r0, r1, r2) : connection.GetViews(r0, r1, r2);
+				TableInfo[] tables = ErrorContext.EqualsIC(collection, SchemaCollections.Tables) ? connection.GetTables(r0, r1, r2) : connection.GetViews(r0, r1, r2);
 				// A table is listed as a BASE TABLE, as the schema collections name it (the add-in lists those).
-				foreach (TableInfo t in tables ?? new TableInfo[0]) table.Rows.Add(t.GetCatalogName(), t.GetSchemaName(), t.GetTableName(), Util.EqualsIC(t.GetTableType(), "TABLE") ? "BASE TABLE" : t.GetTableType(), t.GetDescription());
-			} else if (Util.EqualsIC(collection, SchemaCollections.Columns)) {
+				foreach (TableInfo t in tables ?? new TableInfo[0]) table.Rows.Add(t.GetCatalogName(), t.GetSchemaName(), t.GetTableName(), ErrorContext.EqualsIC(t.GetTableType(), "TABLE") ? "BASE TABLE" : t.GetTableType(), t.GetDescription());
+			} else if (ErrorContext.EqualsIC(collection, SchemaCollections.Columns)) {
 				table.Columns.Add("TABLE_CATALOG"); table.Columns.Add("TABLE_SCHEMA"); table.Columns.Add("TABLE_NAME"); table.Columns.Add("COLUMN_NAME");
 				table.Columns.Add("DATA_TYPE"); table.Columns.Add("ORDINAL_POSITION", typeof(int)); table.Columns.Add("IS_NULLABLE", typeof(bool)); table.Columns.Add("IS_KEY", typeof(bool)); table.Columns.Add("DESCRIPTION");
 				foreach (ColumnInfo c in connection.GetColumns(r0, r1, r2) ?? new ColumnInfo[0]) table.Rows.Add(c.GetCatalogName(), c.GetSchemaName(), c.GetTableName(), c.GetColumnName(), c.GetDataTypeName(), c.GetOrdinal(), c.GetIsNullable(), c.GetIsKey(), c.GetDescription());
-			} else if (Util.EqualsIC(collection, SchemaCollections.Procedures)) {
+			} else if (ErrorContext.EqualsIC(collection, SchemaCollections.Procedures)) {
 				table.Columns.Add("SPECIFIC_CATALOG"); table.Columns.Add("SPECIFIC_SCHEMA"); table.Columns.Add("SPECIFIC_NAME");
 				foreach (SpInfo p in connection.GetProcedures(r0, r1, r2) ?? new SpInfo[0]) table.Rows.Add(p.GetCatalogName(), p.GetSchemaName(), p.GetProcedureName());
-			} else if (Util.EqualsIC(collection, SchemaCollections.ProcedureParameters)) {
+			} else if (ErrorContext.EqualsIC(collection, SchemaCollections.ProcedureParameters)) {
 				table.Columns.Add("SPECIFIC_NAME"); table.Columns.Add("PARAMETER_NAME"); table.Columns.Add("PARAMETER_MODE");
 				foreach (SpParameterInfo p in connection.GetProcedureParameters(r0, r1, r2) ?? new SpParameterInfo[0]) table.Rows.Add(r2, p.GetParameterName(), p.GetParamType() == 2 ? "INOUT" : p.GetParamType() == 4 || p.GetParamType() == 5 ? "OUT" : "IN");
 			} else {

@@ -30,16 +30,16 @@ namespace GoogleSheets {
 
 		public string GetConnectionProperty(string name) {
 			if (name == null) return null;
-			object value = properties[Util.SpacelessNormalize(name)];
+			object value = properties[ErrorContext.SpacelessNormalize(name)];
 			return value == null ? null : Convert.ToString(value, CultureInfo.InvariantCulture);
 		}
 
-		public void SetConnectionProperty(string name, string value) { properties[Util.SpacelessNormalize(name)] = value; }
+		public void SetConnectionProperty(string name, string value) { properties[ErrorContext.SpacelessNormalize(name)] = value; }
 
-		public int GetConnectionPropertyAsInt(string name, int defaultValue) { return Util.YD(GetConnectionProperty(name), defaultValue); }
+		public int GetConnectionPropertyAsInt(string name, int defaultValue) { return ErrorContext.YD(GetConnectionProperty(name), defaultValue); }
 
 		/// <summary>A setting as a flag ("true"/"false"), or the default.</summary>
-		public bool xx(string name, bool defaultValue) { return Util.Ys(GetConnectionProperty(name), defaultValue); }
+		public bool xx(string name, bool defaultValue) { return ErrorContext.Ys(GetConnectionProperty(name), defaultValue); }
 
 		/// <summary>The names of the settings, in order.</summary>
 		public ExpressionList<string> ListConnectionPropertyNames() {

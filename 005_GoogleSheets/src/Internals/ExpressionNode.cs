@@ -29,7 +29,7 @@ namespace GoogleSheets {
 		/// <summary>The value of the expression on the values, as text.</summary>
 		public string h(string[] values) {
 			object result = Evaluate(values);
-			return t(result) ? Util.fa(K(result)) : Convert.ToString(result, CultureInfo.InvariantCulture);
+			return t(result) ? ErrorContext.fa(K(result)) : Convert.ToString(result, CultureInfo.InvariantCulture);
 		}
 
 		/// <summary>Parses an expression; throws ParseException with the position (from 1) where it fails.</summary>
@@ -127,7 +127,7 @@ namespace GoogleSheets {
 			protected internal override object Evaluate(string[] args) {
 				string value = text;
 				if (!isText && text.StartsWith("@")) {
-					int index = Util.YD(text.Substring(1), 0);
+					int index = ErrorContext.YD(text.Substring(1), 0);
 					if (index < 1 || args == null || index > args.Length) throw new ParameterMissingException("No value for " + text + ".");
 					value = args[index - 1];
 				} else if (isText) {

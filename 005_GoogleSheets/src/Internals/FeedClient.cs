@@ -47,7 +47,7 @@ namespace GoogleSheets {
 		/// <summary>The element map and the repeat path(s) of the rows.</summary>
 		public void h(ObjectMap map, string repeat, bool value) { Map(map); h(repeat); }
 		public void s(ObjectMap map, ExpressionList<string> repeatPaths, bool value) { Map(map); q(repeatPaths); }
-		public void h(string repeat) { if (!Util.fY(repeat)) repeats.Add(repeat.TrimEnd('/')); }
+		public void h(string repeat) { if (!ErrorContext.fY(repeat)) repeats.Add(repeat.TrimEnd('/')); }
 		public void q(ExpressionList<string> repeatPaths) { for (int i = 0; i < repeatPaths.GetCount(); i++) h(repeatPaths.ItemAt(i)); }
 		/// <summary>The aggregate and delimited paths: their names map as the element map's do.</summary>
 		public void s(ObjectMap map) { Map(map); }

@@ -53,9 +53,9 @@ namespace GoogleSheets {
 		protected internal string GetAuthToken(IRequestContext context, string service) {
 			string token = context.HY("authtoken");
 			string key = "authtoken:" + service;
-			if (Util.fY(token) && (useSharedAuth || Util.Ys(context.HY("shareauthtoken"), false))) token = context.Hb(key) as string;
-			if (Util.fY(token)) throw new ParameterMissingException("The authtoken must be specified.");
-			if (useSharedAuth || Util.Ys(context.HY("shareauthtoken"), false)) context.ae(key, token);
+			if (ErrorContext.fY(token) && (useSharedAuth || ErrorContext.Ys(context.HY("shareauthtoken"), false))) token = context.Hb(key) as string;
+			if (ErrorContext.fY(token)) throw new ParameterMissingException("The authtoken must be specified.");
+			if (useSharedAuth || ErrorContext.Ys(context.HY("shareauthtoken"), false)) context.ae(key, token);
 			return token;
 		}
 
@@ -83,15 +83,15 @@ namespace GoogleSheets {
 		protected internal string SendRequestFull(string action, string body, string token, string url, ObjectMap headers, string localFile, string contentType, string version) {
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(url);
 			request.Method = action;
-			if (!Util.fY(token)) request.Headers["Authorization"] = "Bearer " + token;
-			if (!Util.fY(version)) request.Headers["GData-Version"] = version;
+			if (!ErrorContext.fY(token)) request.Headers["Authorization"] = "Bearer " + token;
+			if (!ErrorContext.fY(version)) request.Headers["GData-Version"] = version;
 			if (headers != null) foreach (DictionaryEntry header in headers) {
 				string name = Convert.ToString(header.Key, CultureInfo.InvariantCulture);
 				string value = Convert.ToString(header.Value, CultureInfo.InvariantCulture);
-				if (Util.YP(name, "Content-Type")) contentType = value;
+				if (ErrorContext.YP(name, "Content-Type")) contentType = value;
 				else request.Headers[name] = value;
 			}
-			byte[] data = !Util.fY(localFile) ? File.ReadAllBytes(localFile) : Util.fY(body) ? null : Encoding.UTF8.GetBytes(body);
+			byte[] data = !ErrorContext.fY(localFile) ? File.ReadAllBytes(localFile) : ErrorContext.fY(body) ? null : Encoding.UTF8.GetBytes(body);
 			if (data != null) {
 				request.ContentType = contentType ?? "application/atom+xml";
 				request.ContentLength = data.Length;
@@ -105,7 +105,7 @@ namespace GoogleSheets {
 				foreach (string name in response.Headers.AllKeys) ResponseHeaders.Put(name.ToLowerInvariant(), response.Headers[name]);
 				string text;
 				using (StreamReader reader = new StreamReader(response.GetResponseStream(), Encoding.UTF8)) text = reader.ReadToEnd();
-				if (StatusCode >= 400) throw new ApiException(Util.fP(StatusCode), text);
+				if (StatusCode >= 400) throw new ApiException(ErrorContext.fP(StatusCode), text);
 				return text;
 			}
 		}
@@ -129,9 +129,9 @@ namespace GoogleSheets {
 		protected internal string SendRequestWithProgress(string action, string body, string token, string url, string version, ICallbackHandler listener) {
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(url);
 			request.Method = action;
-			if (!Util.fY(token)) request.Headers["Authorization"] = "Bearer " + token;
-			if (!Util.fY(version)) request.Headers["GData-Version"] = version;
-			if (!Util.fY(body)) {
+			if (!ErrorContext.fY(token)) request.Headers["Authorization"] = "Bearer " + token;
+			if (!ErrorContext.fY(version)) request.Headers["GData-Version"] = version;
+			if (!ErrorContext.fY(body)) {
 				byte[] data = Encoding.UTF8.GetBytes(body);
 				request.ContentType = "application/atom+xml";
 				using (Stream stream = request.GetRequestStream()) stream.Write(data, 0, data.Length);
@@ -141,7 +141,7 @@ namespace GoogleSheets {
 				StatusCode = (int)response.StatusCode;
 				ResponseText = "HTTP/" + response.ProtocolVersion + " " + StatusCode + " " + response.StatusDescription;
 				using (Stream stream = response.GetResponseStream()) {
-					if (StatusCode >= 400) throw new ApiException(Util.fP(StatusCode), new StreamReader(stream, Encoding.UTF8).ReadToEnd());
+					if (StatusCode >= 400) throw new ApiException(ErrorContext.fP(StatusCode), new StreamReader(stream, Encoding.UTF8).ReadToEnd());
 					byte[] buffer = new byte[8192];
 					long offset = 0;
 					for (int read; (read = stream.Read(buffer, 0, buffer.Length)) > 0; offset += read) {
@@ -161,7 +161,7 @@ namespace GoogleSheets {
 		/// <summary>A feed date (RFC 3339) as the sortable local form; text that does not read stays as it is.</summary>
 		protected internal static string FormatDate(string text) {
 			DateTime date;
-			if (Util.fY(text) || !DateTime.TryParse(text, CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal | DateTimeStyles.AssumeUniversal, out date)) return text;
+			if (ErrorContext.fY(text) || !DateTime.TryParse(text, CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal | DateTimeStyles.AssumeUniversal, out date)) return text;
 			return date.ToString("yyyy-MM-dd'T'HH:mm:ss'Z'", CultureInfo.InvariantCulture);
 		}
 	}
@@ -183,7 +183,7 @@ namespace GoogleSheets {
 		string GetFileName(string path);
 	}
 
-	internal static partial class Util {
+	internal static partial class ErrorContext {
 		/// <summary>
 		/// Whether the operations run traced on a restricted hosted platform (s, IsTraceEnabled,
 		/// IsInitialized), and tracing their inputs there (OU, TraceInputs, Initialize): never here.

@@ -24,10 +24,10 @@ namespace GoogleSheets {
 	internal class DateEvaluator : ArgumentFormatter {
 		public override string Evaluate(string value, string[] args) {
 			try {
-				NumberFormatter date = Util.an(value, NumberFormatter.R(), args != null && args.Length > 0 ? args[0] : null);
-				return Util.fP(date.GetValue().Year);
+				NumberFormatter date = ErrorContext.an(value, NumberFormatter.R(), args != null && args.Length > 0 ? args[0] : null);
+				return ErrorContext.fP(date.GetValue().Year);
 			} catch (Exception e) {
-				throw new ApiException("year", Util.ar(e));
+				throw new ApiException("year", ErrorContext.ar(e));
 			}
 		}
 	}
@@ -58,7 +58,7 @@ namespace GoogleSheets {
 	}
 
 	/// <summary>The formatter library's helpers: dates read from attribute values, paths, HTML, CSV and regular expression text, lists joined.</summary>
-	internal static partial class Util {
+	internal static partial class ErrorContext {
 		/// <summary>The line break put around an expression in an error message.</summary>
 		public static readonly string ary = "\n";
 

@@ -17,7 +17,7 @@ namespace GoogleSheets {
 
 		/// <summary>Takes the URL of a request's settings item ("url").</summary>
 		public HttpClientSettings(Item settings) {
-			if (settings != null && !Util.fY(settings.Hr("url"))) age = settings.Hr("url");
+			if (settings != null && !ErrorContext.fY(settings.Hr("url"))) age = settings.Hr("url");
 		}
 
 		public void bJ(string url) { age = url ?? ""; }
@@ -59,8 +59,8 @@ namespace GoogleSheets {
 		public string R(HttpRequest request, string method) {
 			System.Net.HttpWebRequest web = (System.Net.HttpWebRequest)System.Net.WebRequest.Create(request.settings.GetUrl());
 			web.Method = method;
-			if (!Util.fY(request.settings.referer)) web.Referer = request.settings.referer;
-			if (!Util.fY(request.settings.contentType)) web.Accept = request.settings.contentType;
+			if (!ErrorContext.fY(request.settings.referer)) web.Referer = request.settings.referer;
+			if (!ErrorContext.fY(request.settings.contentType)) web.Accept = request.settings.contentType;
 			System.Net.HttpWebResponse response;
 			try {
 				response = (System.Net.HttpWebResponse)web.GetResponse();
@@ -72,7 +72,7 @@ namespace GoogleSheets {
 			using (System.IO.StreamReader reader = new System.IO.StreamReader(response.GetResponseStream(), System.Text.Encoding.UTF8)) {
 				request.contentType = response.ContentType;
 				text = reader.ReadToEnd();
-				if ((int)response.StatusCode >= 400) throw new ApiException(Util.fP((int)response.StatusCode), text);
+				if ((int)response.StatusCode >= 400) throw new ApiException(ErrorContext.fP((int)response.StatusCode), text);
 				return text;
 			}
 		}

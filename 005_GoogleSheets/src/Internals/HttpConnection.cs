@@ -173,8 +173,8 @@ namespace GoogleSheets {
 		/// <summary>The files of the ids (comma separated).</summary>
 		public void AS(string ids) {
 			List<XElement> found = new List<XElement>();
-			foreach (string id in Util.KY(ids ?? "", ",")) {
-				if (Util.fY(id)) continue;
+			foreach (string id in ErrorContext.KY(ids ?? "", ",")) {
+				if (ErrorContext.fY(id)) continue;
 				found.Add(Json(Send("GET", "/drive/v3/files/" + Uri.EscapeDataString(id.Trim()), Query("supportsTeamDrives", "true", "fields", "*"), null, false)));
 			}
 			resources.Clear();
@@ -185,8 +185,8 @@ namespace GoogleSheets {
 		/// <summary>The files in the folders of the ids (comma separated): R counts them, I and h give their id and link, F the next page's token.</summary>
 		public void Ag(string parentIds) {
 			StringBuilder q = new StringBuilder();
-			foreach (string id in Util.KY(parentIds ?? "", ",")) {
-				if (Util.fY(id)) continue;
+			foreach (string id in ErrorContext.KY(parentIds ?? "", ",")) {
+				if (ErrorContext.fY(id)) continue;
 				if (q.Length > 0) q.Append(" or ");
 				q.Append('\'').Append(id.Trim()).Append("' in parents");
 			}
@@ -212,12 +212,12 @@ namespace GoogleSheets {
 		public string Rx(int x) { return SheetsHttp.Text(resources[x], "mimeType"); }
 		public string RS(int x) { return SheetsHttp.Text(resources[x], "createdTime"); }
 		public string Rl(int x) { return SheetsHttp.Text(resources[x], "modifiedTime"); }
-		public long RZ(int x) { return Util.YD(SheetsHttp.Text(resources[x], "size"), 0); }
+		public long RZ(int x) { return ErrorContext.YD(SheetsHttp.Text(resources[x], "size"), 0); }
 		public string Rq(int x) { return Owner(x, "displayName"); }
 		public string Ru(int x) { return Owner(x, "emailAddress"); }
-		public bool AY(int x) { return Util.Ys(SheetsHttp.Text(resources[x], "starred"), false); }
-		public bool AA(int x) { return Util.Ys(SheetsHttp.Text(resources[x], "trashed"), false); }
-		public bool Ae(int x) { return Util.Ys(SheetsHttp.Text(resources[x], "viewedByMe"), false); }
+		public bool AY(int x) { return ErrorContext.Ys(SheetsHttp.Text(resources[x], "starred"), false); }
+		public bool AA(int x) { return ErrorContext.Ys(SheetsHttp.Text(resources[x], "trashed"), false); }
+		public bool Ae(int x) { return ErrorContext.Ys(SheetsHttp.Text(resources[x], "viewedByMe"), false); }
 		public string AR(int x) { return SheetsHttp.Text(resources[x], "teamDriveId"); }
 
 		public string Rm(int x) {
@@ -245,14 +245,14 @@ namespace GoogleSheets {
 
 		/// <summary>Creates a folder in the parents (comma separated) and gives its id.</summary>
 		public string yw(string name, string parentIds) {
-			if (Util.fY(name)) throw new RequestException("400", "Must specify a name when calling this method.");
+			if (ErrorContext.fY(name)) throw new RequestException("400", "Must specify a name when calling this method.");
 			Draft draft = StringHelper.EqualsIgnoreCase(AT("IncludeFolderProperties"), "true") && drafts.Count > 0 ? drafts[0] : null;
 			BatchBuilder body = new BatchBuilder();
 			body.h("/json/name", name, CategoryCatalog<CategoryKind>.G);
 			body.h("/json/mimeType", FolderType, CategoryCatalog<CategoryKind>.G);
 			Parents(body, parentIds);
 			if (draft != null) {
-				if (!Util.fY(draft.Description)) body.h("/json/description", draft.Description, CategoryCatalog<CategoryKind>.G);
+				if (!ErrorContext.fY(draft.Description)) body.h("/json/description", draft.Description, CategoryCatalog<CategoryKind>.G);
 				if (draft.Starred) body.h("/json/starred", "true", CategoryCatalog<CategoryKind>.y);
 			}
 			return SheetsHttp.Text(Json(Send("POST", "/drive/v3/files", Query("supportsTeamDrives", "true"), body.ToString(), false)), "id");
@@ -260,12 +260,12 @@ namespace GoogleSheets {
 
 		/// <summary>Creates a file of a type (a spreadsheet: application/vnd.google-apps.spreadsheet) with the properties of n and gives its id.</summary>
 		public string yL(string name, string mimeType) {
-			if (Util.fY(name)) throw new RequestException("400", "Must specify a file name to use as the new resource name when calling this method.");
+			if (ErrorContext.fY(name)) throw new RequestException("400", "Must specify a file name to use as the new resource name when calling this method.");
 			Draft draft = drafts.Count > 0 ? drafts[0] : new Draft();
 			BatchBuilder body = new BatchBuilder();
 			body.h("/json/name", name, CategoryCatalog<CategoryKind>.G);
-			if (!Util.fY(mimeType)) body.h("/json/mimeType", mimeType, CategoryCatalog<CategoryKind>.G);
-			if (!Util.fY(draft.Description)) body.h("/json/description", draft.Description, CategoryCatalog<CategoryKind>.G);
+			if (!ErrorContext.fY(mimeType)) body.h("/json/mimeType", mimeType, CategoryCatalog<CategoryKind>.G);
+			if (!ErrorContext.fY(draft.Description)) body.h("/json/description", draft.Description, CategoryCatalog<CategoryKind>.G);
 			body.h("/json/starred", draft.Starred ? "true" : "false", CategoryCatalog<CategoryKind>.y);
 			body.h("/json/viewersCanCopyContent", draft.Restricted ? "false" : "true", CategoryCatalog<CategoryKind>.y);
 			Parents(body, draft.Parents);
@@ -275,20 +275,20 @@ namespace GoogleSheets {
 
 		/// <summary>Updates a file: its name, the properties of n and, when there is content to upload, its type and content; gives its id.</summary>
 		public string yZ(string id, string name, string mimeType) {
-			if (Util.fY(id)) throw new RequestException("400", "Must specify a resource Id when calling this method.");
+			if (ErrorContext.fY(id)) throw new RequestException("400", "Must specify a resource Id when calling this method.");
 			Draft draft = drafts.Count > 0 ? drafts[0] : new Draft();
 			byte[] media = Media();
 			BatchBuilder body = new BatchBuilder();
-			if (!Util.fY(name)) body.h("/json/name", name, CategoryCatalog<CategoryKind>.G);
-			if (media != null && !Util.fY(mimeType)) body.h("/json/mimeType", mimeType, CategoryCatalog<CategoryKind>.G);
-			if (!Util.fY(draft.Description)) body.h("/json/description", draft.Description, CategoryCatalog<CategoryKind>.G);
+			if (!ErrorContext.fY(name)) body.h("/json/name", name, CategoryCatalog<CategoryKind>.G);
+			if (media != null && !ErrorContext.fY(mimeType)) body.h("/json/mimeType", mimeType, CategoryCatalog<CategoryKind>.G);
+			if (!ErrorContext.fY(draft.Description)) body.h("/json/description", draft.Description, CategoryCatalog<CategoryKind>.G);
 			body.h("/json/starred", draft.Starred ? "true" : "false", CategoryCatalog<CategoryKind>.y);
 			return SheetsHttp.Text(Json(media != null ? Upload("PATCH", id, body.ToString(), media) : Send("PATCH", "/drive/v3/files/" + Uri.EscapeDataString(id), Query("supportsTeamDrives", "true"), body.ToString(), false)), "id");
 		}
 
 		/// <summary>The content an upload sends: the local file q names, else the bytes E was given; null when there is none.</summary>
 		private byte[] Media() {
-			if (!Util.fY(localFile)) return File.ReadAllBytes(Environment.ExpandEnvironmentVariables(localFile));
+			if (!ErrorContext.fY(localFile)) return File.ReadAllBytes(Environment.ExpandEnvironmentVariables(localFile));
 			return content.Length > 0 ? content : null;
 		}
 
@@ -297,19 +297,19 @@ namespace GoogleSheets {
 		/// under /upload), whose address the answer's Location header gives; the content is PUT there.
 		/// </summary>
 		private byte[] Upload(string method, string id, string metadata, byte[] media) {
-			Send(method, "/upload/drive/v3/files" + (Util.fY(id) ? "" : "/" + Uri.EscapeDataString(id)), Query("supportsTeamDrives", "true", "uploadType", "resumable"), metadata, false);
+			Send(method, "/upload/drive/v3/files" + (ErrorContext.fY(id) ? "" : "/" + Uri.EscapeDataString(id)), Query("supportsTeamDrives", "true", "uploadType", "resumable"), metadata, false);
 			string session = System.Text.RegularExpressions.Regex.Match(transferredHeaders, "^Location:\\s*(\\S+)", System.Text.RegularExpressions.RegexOptions.Multiline | System.Text.RegularExpressions.RegexOptions.IgnoreCase).Groups[1].Value;
 			return Send("PUT", session, new List<KeyValuePair<string, string>>(), media, "application/octet-stream", false);
 		}
 
 		private static void Parents(BatchBuilder body, string parentIds) {
 			int i = 0;
-			foreach (string id in Util.KY(parentIds ?? "", ","))
-				if (!Util.fY(id)) body.h("/json/parents[" + (i++) + "]", id.Trim(), CategoryCatalog<CategoryKind>.G);
+			foreach (string id in ErrorContext.KY(parentIds ?? "", ","))
+				if (!ErrorContext.fY(id)) body.h("/json/parents[" + (i++) + "]", id.Trim(), CategoryCatalog<CategoryKind>.G);
 		}
 
 		public void AF(string id) {
-			if (Util.fY(id)) throw new RequestException("400", "Must specify a resource Id when calling this method.");
+			if (ErrorContext.fY(id)) throw new RequestException("400", "Must specify a resource Id when calling this method.");
 			Send("DELETE", "/drive/v3/files/" + Uri.EscapeDataString(id), Query("supportsTeamDrives", "true"), null, false);
 		}
 
@@ -324,19 +324,19 @@ namespace GoogleSheets {
 		/// format when none is given). A folder can't be downloaded.
 		/// </summary>
 		public void yx(string id, string format) {
-			if (Util.fY(id)) throw new RequestException("400", "Must specify a resource Id when calling this method.");
+			if (ErrorContext.fY(id)) throw new RequestException("400", "Must specify a resource Id when calling this method.");
 			string path = "/drive/v3/files/" + Uri.EscapeDataString(id);
 			string type = SheetsHttp.Text(Json(Send("GET", path, Query("supportsTeamDrives", "true", "fields", "*"), null, false)), "mimeType") ?? "";
 			if (type == FolderType) throw new RequestException("400", "The specified resource is a folder and cannot be downloaded.");
 			byte[] bytes;
 			if (type.StartsWith("application/vnd.google-apps.", StringComparison.Ordinal)) {
-				if (Util.fY(format)) format = ExportFormat(type);
+				if (ErrorContext.fY(format)) format = ExportFormat(type);
 				bytes = Send("GET", path + "/export", Query("mimeType", format), null, false);
 			} else {
 				bytes = Send("GET", path, Query("alt", "media", "supportsTeamDrives", "true"), null, false);
 			}
 			content = bytes;
-			if (!Util.fY(localFile)) {
+			if (!ErrorContext.fY(localFile)) {
 				string file = Environment.ExpandEnvironmentVariables(localFile);
 				if (File.Exists(file) && !overwrite) throw new RequestException("400", "The local file " + file + " already exists.");
 				File.WriteAllBytes(file, bytes);
@@ -359,7 +359,7 @@ namespace GoogleSheets {
 		public int m() { return permissions.Count; }
 
 		public void AN(string id) {
-			if (Util.fY(id)) throw new RequestException("400", "Must specify a file, folder, or team drive Id when calling this method.");
+			if (ErrorContext.fY(id)) throw new RequestException("400", "Must specify a file, folder, or team drive Id when calling this method.");
 			List<KeyValuePair<string, string>> query = Query("supportsTeamDrives", "true", "fields", "*");
 			if (permissionsPageToken.Length > 0) query.Add(new KeyValuePair<string, string>("pageToken", permissionsPageToken));
 			XElement root = Json(Send("GET", "/drive/v3/files/" + Uri.EscapeDataString(id) + "/permissions", query, null, true));
@@ -369,7 +369,7 @@ namespace GoogleSheets {
 				p.Id = SheetsHttp.Text(item, "id");
 				p.Role = Array.IndexOf(Roles, SheetsHttp.Text(item, "role"));
 				p.Type = Array.IndexOf(Types, SheetsHttp.Text(item, "type"));
-				p.AllowFileDiscovery = Util.Ys(SheetsHttp.Text(item, "allowFileDiscovery"), false);
+				p.AllowFileDiscovery = ErrorContext.Ys(SheetsHttp.Text(item, "allowFileDiscovery"), false);
 				p.EmailAddress = SheetsHttp.Text(item, "emailAddress");
 				p.Domain = SheetsHttp.Text(item, "domain");
 				permissions.Add(p);
@@ -401,7 +401,7 @@ namespace GoogleSheets {
 
 		/// <summary>Applies each permission item to the file: an added one takes the id the service gives it.</summary>
 		public void Al(string id) {
-			if (Util.fY(id)) throw new RequestException("400", "Must specify a resource Id when calling this method.");
+			if (ErrorContext.fY(id)) throw new RequestException("400", "Must specify a resource Id when calling this method.");
 			string path = "/drive/v3/files/" + Uri.EscapeDataString(id) + "/permissions";
 			for (int i = 0; i < permissions.Count; i++) {
 				Permission p = permissions[i];
@@ -453,19 +453,19 @@ namespace GoogleSheets {
 		public int Ah(int x) {
 			int bits = 0;
 			for (int i = 0; i < Capabilities.Length; i++)
-				if (Util.Ys(SheetsHttp.Text(teamDrives[x], "capabilities", Capabilities[i]), false)) bits |= 1 << i;
+				if (ErrorContext.Ys(SheetsHttp.Text(teamDrives[x], "capabilities", Capabilities[i]), false)) bits |= 1 << i;
 			return bits;
 		}
 
 		public string yT(string name, string requestId) {
-			if (Util.fY(name)) throw new RequestException("400", "Must specify a name when calling this method.");
+			if (ErrorContext.fY(name)) throw new RequestException("400", "Must specify a name when calling this method.");
 			BatchBuilder body = new BatchBuilder();
 			body.h("/json/name", name, CategoryCatalog<CategoryKind>.G);
 			return SheetsHttp.Text(Json(Send("POST", "/drive/v3/teamdrives", Query("requestId", requestId), body.ToString(), false)), "id");
 		}
 
 		public void Aj(string id) {
-			if (Util.fY(id)) throw new RequestException("400", "Must specify a team drive Id when calling this method.");
+			if (ErrorContext.fY(id)) throw new RequestException("400", "Must specify a team drive Id when calling this method.");
 			Send("DELETE", "/drive/v3/teamdrives/" + Uri.EscapeDataString(id), new List<KeyValuePair<string, string>>(), null, false);
 		}
 
@@ -495,24 +495,24 @@ namespace GoogleSheets {
 				foreach (KeyValuePair<string, string> filter in filters) {
 					int at = query.FindIndex(delegate(KeyValuePair<string, string> e) { return e.Key == filter.Key; });
 					if (at < 0) query.Add(filter);
-					else if (filter.Key == "q" && !Util.fY(filter.Value)) query[at] = new KeyValuePair<string, string>("q", "(" + query[at].Value + ") and (" + filter.Value + ")");
+					else if (filter.Key == "q" && !ErrorContext.fY(filter.Value)) query[at] = new KeyValuePair<string, string>("q", "(" + query[at].Value + ") and (" + filter.Value + ")");
 				}
 			} else {
 				foreach (KeyValuePair<string, string> filter in filters)
 					if (filter.Key != "q" && query.FindIndex(delegate(KeyValuePair<string, string> e) { return e.Key == filter.Key; }) < 0) query.Add(filter);
 			}
-			StringBuilder url = new StringBuilder(path.StartsWith("https://") || path.StartsWith("http://") ? "" : Util.YI(AT("HostName"), "https://www.googleapis.com").TrimEnd('/')).Append(path);
+			StringBuilder url = new StringBuilder(path.StartsWith("https://") || path.StartsWith("http://") ? "" : ErrorContext.YI(AT("HostName"), "https://www.googleapis.com").TrimEnd('/')).Append(path);
 			for (int i = 0; i < query.Count; i++)
 				url.Append(i == 0 ? '?' : '&').Append(Uri.EscapeDataString(query[i].Key)).Append('=').Append(Uri.EscapeDataString(query[i].Value ?? ""));
 
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(url.ToString());
 			request.Method = method;
 			if (timeout > 0) request.Timeout = timeout * 1000;
-			if (!Util.fY(AT("UserAgent"))) request.UserAgent = AT("UserAgent");
+			if (!ErrorContext.fY(AT("UserAgent"))) request.UserAgent = AT("UserAgent");
 			if (StringHelper.EqualsIgnoreCase(AT("KeepAlive"), "false")) request.KeepAlive = false;
-			if (!Util.fY(authorization)) request.Headers[HttpRequestHeader.Authorization] = authorization;
+			if (!ErrorContext.fY(authorization)) request.Headers[HttpRequestHeader.Authorization] = authorization;
 			request.Proxy = Proxy();
-			if (!Util.fY(AT("ProxyAuthorization"))) request.Headers["Proxy-Authorization"] = AT("ProxyAuthorization");
+			if (!ErrorContext.fY(AT("ProxyAuthorization"))) request.Headers["Proxy-Authorization"] = AT("ProxyAuthorization");
 			request.ServerCertificateValidationCallback = Validate;
 			if (sent != null) {
 				request.ContentType = contentType;
@@ -543,7 +543,7 @@ namespace GoogleSheets {
 				if (status >= 400) {
 					string message = null;
 					try { message = SheetsHttp.Text(Json(answer), "error", "message"); } catch (Exception) { }
-					throw new RequestException(status.ToString(CultureInfo.InvariantCulture), "[" + status + "] " + Util.YI(message, response.StatusDescription));
+					throw new RequestException(status.ToString(CultureInfo.InvariantCulture), "[" + status + "] " + ErrorContext.YI(message, response.StatusDescription));
 				}
 			}
 			return answer;
@@ -552,15 +552,15 @@ namespace GoogleSheets {
 		/// <summary>The proxy of a request: the system's (Rv), the proxy server, or a tunnelling firewall.</summary>
 		private IWebProxy Proxy() {
 			if (proxyAuto) return WebRequest.GetSystemWebProxy();
-			if (!Util.fY(proxyServer)) {
+			if (!ErrorContext.fY(proxyServer)) {
 				WebProxy proxy = new WebProxy(proxyServer, proxyPort > 0 ? proxyPort : 80);
-				if (!Util.fY(proxyUser) && proxyAuthScheme != 3) proxy.Credentials = new NetworkCredential(proxyUser, proxyPassword);
+				if (!ErrorContext.fY(proxyUser) && proxyAuthScheme != 3) proxy.Credentials = new NetworkCredential(proxyUser, proxyPassword);
 				return proxy;
 			}
-			if (!Util.fY(firewallHost)) {
+			if (!ErrorContext.fY(firewallHost)) {
 				if (firewallType != 1) throw new RequestException("500", "Only a tunnelling firewall (FirewallType TUNNEL) can be used by this build.");
 				WebProxy tunnel = new WebProxy(firewallHost, firewallPort > 0 ? firewallPort : 80);
-				if (!Util.fY(firewallUser)) tunnel.Credentials = new NetworkCredential(firewallUser, firewallPassword);
+				if (!ErrorContext.fY(firewallUser)) tunnel.Credentials = new NetworkCredential(firewallUser, firewallPassword);
 				return tunnel;
 			}
 			return WebRequest.DefaultWebProxy;

@@ -39,7 +39,7 @@ namespace GoogleSheets {
 			// An operation that hands its request settings to the run (OpSettings: the paged and
 			// iterated reads) has them written into the request item this step reads.
 			RequestSettings shared = context.Hb("OpSettings") as RequestSettings;
-			if (shared != null && Util.fY(context.HY("url"))) OperationContext.WriteSettings(context.lG(), shared);
+			if (shared != null && ErrorContext.fY(context.HY("url"))) OperationContext.WriteSettings(context.lG(), shared);
 			for (int i = 0; i < steps.GetCount(); i++) steps.ItemAt(i).Initialize(context);
 			OutputWriter writer = CreateWriter();
 			if (writer.Request == null) writer.Initialize(context);
@@ -92,13 +92,13 @@ namespace GoogleSheets {
 
 		internal static HttpWebResponse Send(IRequestContext context) {
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(context.HY("url"));
-			request.Method = Util.YI(context.HY("requesttype"), "GET").ToUpperInvariant();
-			int timeout = Util.YD(context.HY("Timeout"), 0);
+			request.Method = ErrorContext.YI(context.HY("requesttype"), "GET").ToUpperInvariant();
+			int timeout = ErrorContext.YD(context.HY("Timeout"), 0);
 			if (timeout > 0) request.Timeout = timeout * 1000;
-			if (!Util.fY(context.HY("authtoken"))) request.Headers[HttpRequestHeader.Authorization] = "Bearer " + context.HY("authtoken");
-			if (!Util.fY(context.HY("ProxyServer"))) {
-				WebProxy proxy = new WebProxy(context.HY("ProxyServer"), Util.YD(context.HY("ProxyPort"), 80));
-				if (!Util.fY(context.HY("ProxyUser"))) proxy.Credentials = new NetworkCredential(context.HY("ProxyUser"), context.HY("ProxyPassword"));
+			if (!ErrorContext.fY(context.HY("authtoken"))) request.Headers[HttpRequestHeader.Authorization] = "Bearer " + context.HY("authtoken");
+			if (!ErrorContext.fY(context.HY("ProxyServer"))) {
+				WebProxy proxy = new WebProxy(context.HY("ProxyServer"), ErrorContext.YD(context.HY("ProxyPort"), 80));
+				if (!ErrorContext.fY(context.HY("ProxyUser"))) proxy.Credentials = new NetworkCredential(context.HY("ProxyUser"), context.HY("ProxyPassword"));
 				request.Proxy = proxy;
 			}
 			string serverCert = context.HY("SSLServerCert");
@@ -106,9 +106,9 @@ namespace GoogleSheets {
 				return errors == SslPolicyErrors.None || AcceptsCertificate(serverCert, certificate);
 			};
 			string body = context.HY("postdata");
-			if (!Util.fY(body) || request.Method == "POST" || request.Method == "PUT" || request.Method == "PATCH") {
+			if (!ErrorContext.fY(body) || request.Method == "POST" || request.Method == "PUT" || request.Method == "PATCH") {
 				byte[] bytes = Encoding.UTF8.GetBytes(body ?? "");
-				request.ContentType = Util.YI(context.HY("contenttype"), "application/json");
+				request.ContentType = ErrorContext.YI(context.HY("contenttype"), "application/json");
 				request.ContentLength = bytes.Length;
 				using (Stream stream = request.GetRequestStream()) stream.Write(bytes, 0, bytes.Length);
 			}
@@ -123,10 +123,10 @@ namespace GoogleSheets {
 
 		/// <summary>SSLServerCert accepts a certificate: "*" any, else the one whose thumbprint it names.</summary>
 		private static bool AcceptsCertificate(string setting, X509Certificate certificate) {
-			if (Util.fY(setting) || certificate == null) return false;
+			if (ErrorContext.fY(setting) || certificate == null) return false;
 			if (setting.Trim() == "*") return true;
 			string wanted = setting.Replace(" ", "").Replace(":", "");
-			return Util.YP(new X509Certificate2(certificate).Thumbprint, wanted);
+			return ErrorContext.YP(new X509Certificate2(certificate).Thumbprint, wanted);
 		}
 	}
 }

@@ -74,7 +74,7 @@ namespace GoogleSheets {
 					builder.bH('{');
 					for (int i = 0; i < nodes.Count; i++) {
 						if (i > 0) builder.bH(',');
-						builder.bH(Util.Yz(nodes[i].key ?? "", true)).bH(':');
+						builder.bH(ErrorContext.Yz(nodes[i].key ?? "", true)).bH(':');
 						nodes[i].K("", builder, suppressSingleValues);
 					}
 					builder.bH('}');
@@ -96,9 +96,9 @@ namespace GoogleSheets {
 
 		private void WriteValue(TextBuilder builder) {
 			if (value == null) { builder.bH("null"); return; }
-			if (valueType == CategoryCatalog<CategoryKind>.y) builder.bH(Util.Ys(value, false) ? "true" : "false");
+			if (valueType == CategoryCatalog<CategoryKind>.y) builder.bH(ErrorContext.Ys(value, false) ? "true" : "false");
 			else if (valueType == CategoryCatalog<CategoryKind>.a) builder.bH(value.Trim());
-			else builder.bH(Util.Yz(value, true));
+			else builder.bH(ErrorContext.Yz(value, true));
 		}
 	}
 

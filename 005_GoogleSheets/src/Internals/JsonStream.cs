@@ -131,7 +131,7 @@ namespace GoogleSheets {
 		/// <summary>An element starts: the path grows by its name, a container is pushed, a row may begin.</summary>
 		public virtual void WriteStart(string e) {
 			pathMarks.Add(V.K());
-			if (!Util.fY(e)) V.bH('/').bH(e);
+			if (!ErrorContext.fY(e)) V.bH('/').bH(e);
 			if (akz || aky) N.Push(akz ? "{" : "[");
 			if (errors != null) errors.MarkMatched(V);
 			if ((akz || aky) && !o.X() && akq.Contains(O.y(V)) && (akz || JsonStreamContext.B(N, N.M() - 1))) {
@@ -166,7 +166,7 @@ namespace GoogleSheets {
 			} else {
 				UH(e, true);
 			}
-			if (!Util.fY(e)) PopPath();
+			if (!ErrorContext.fY(e)) PopPath();
 		}
 
 		private void PopPath() {
@@ -200,7 +200,7 @@ namespace GoogleSheets {
 		protected internal void UH(string e, bool mapped) {
 			string path = O.y(V);
 			if (mapped && akn.ContainsKey(path)) o.q(path, (string)akn.O(path), E);
-			if (!akx && !Util.fY(M) && M.Equals(path)) {
+			if (!akx && !ErrorContext.fY(M) && M.Equals(path)) {
 				f = E;
 				akx = true;
 			}
@@ -358,7 +358,7 @@ namespace GoogleSheets {
 				string name = ElementName();
 				stream.N.Q(kind);
 				stream.akz = stream.aky = false;
-				if (!Util.fY(name)) stream.WriteStart(name);
+				if (!ErrorContext.fY(name)) stream.WriteStart(name);
 				stream.SetName(value);
 				stream.WriteEnd(name);
 				state = stream.N.M() == 0 ? Done : Next;

@@ -61,8 +61,8 @@ namespace GoogleSheets {
 	internal static class ColumnFactory {
 		public static ColumnInfo Create(string catalog, string schema, string table, string name, string size, int ordinal, string typeName,
 			bool isKey, bool isNullable, string hidden, string description, string reference, string defaultValue, bool isReadonly, RequestParameters extra, bool isAutoIncrement) {
-			return new ColumnInfo(ordinal, null, catalog, schema, table, table, name, name, DataType(typeName), Util.YD(size, 0), 0, 0, typeName,
-				false, false, Util.Ys(hidden, false), isNullable, isReadonly, isKey, isAutoIncrement, description, reference, extra);
+			return new ColumnInfo(ordinal, null, catalog, schema, table, table, name, name, DataType(typeName), ErrorContext.YD(size, 0), 0, 0, typeName,
+				false, false, ErrorContext.Ys(hidden, false), isNullable, isReadonly, isKey, isAutoIncrement, description, reference, extra);
 		}
 
 		public static ColumnInfo CreateWithExtraInfo(string catalog, string schema, string table, string name, string size, int ordinal, string typeName,
@@ -75,13 +75,13 @@ namespace GoogleSheets {
 
 		public static ExpressionList<PseudoColumnInfo> ParsePseudoColumns(string setting, string table) {
 			ExpressionList<PseudoColumnInfo> pairs = new ExpressionList<PseudoColumnInfo>();
-			if (Util.fY(setting)) return pairs;
+			if (ErrorContext.fY(setting)) return pairs;
 			foreach (string item in setting.Split(',')) {
 				string pair = item.Trim();
 				int eq = pair.IndexOf('=');
 				if (eq <= 0) continue;
 				string t = pair.Substring(0, eq).Trim();
-				if (t == "*" || Util.YP(t, table)) pairs.Add(new PseudoColumnInfo(t, pair.Substring(eq + 1).Trim()));
+				if (t == "*" || ErrorContext.YP(t, table)) pairs.Add(new PseudoColumnInfo(t, pair.Substring(eq + 1).Trim()));
 			}
 			return pairs;
 		}
@@ -89,7 +89,7 @@ namespace GoogleSheets {
 		public static bool ContainsPseudoColumn(ExpressionList<PseudoColumnInfo> pairs, string column) {
 			for (int i = 0; i < pairs.GetCount(); i++) {
 				string name = pairs.ItemAt(i).Column;
-				if (name == "*" || Util.YP(name, column)) return true;
+				if (name == "*" || ErrorContext.YP(name, column)) return true;
 			}
 			return false;
 		}
@@ -171,7 +171,7 @@ namespace GoogleSheets {
 		/// <summary>The place of the column with a name or alias, or -1.</summary>
 		public int IndexOf(string name, string alias) {
 			for (int i = 0; i < columns.Count; i++) {
-				if (Util.YP(columns[i].GetColumnName(), name) || (alias != null && Util.YP(columns[i].GetColumnName(), alias))) return i;
+				if (ErrorContext.YP(columns[i].GetColumnName(), name) || (alias != null && ErrorContext.YP(columns[i].GetColumnName(), alias))) return i;
 			}
 			return -1;
 		}
@@ -193,7 +193,7 @@ namespace GoogleSheets {
 			System.Text.RegularExpressions.Regex like = new System.Text.RegularExpressions.Regex("^" + System.Text.RegularExpressions.Regex.Escape(pattern).Replace("%", ".*").Replace("_", ".") + "$",
 				System.Text.RegularExpressions.RegexOptions.IgnoreCase | System.Text.RegularExpressions.RegexOptions.Singleline);
 			columns.RemoveAll(delegate(ColumnInfo column) {
-				string value = Util.YP(property, "SchemaName") ? column.GetSchemaName() : Util.YP(property, "TableName") ? column.GetTableName() : column.GetColumnName();
+				string value = ErrorContext.YP(property, "SchemaName") ? column.GetSchemaName() : ErrorContext.YP(property, "TableName") ? column.GetTableName() : column.GetColumnName();
 				return value == null || !like.IsMatch(value);
 			});
 		}

@@ -42,7 +42,7 @@ namespace GoogleSheets {
 		public SchemaInfo[] GetSchemas(string catalog) {
 			SchemaInfo[] schemas = GetDataAccess().GetSchemas(catalog);
 			if (schemas.Length > 0) return schemas;
-			if (!Util.fY(catalog) && !Util.YP(catalog, GetCatalogName())) return schemas;
+			if (!ErrorContext.fY(catalog) && !ErrorContext.YP(catalog, GetCatalogName())) return schemas;
 			return new SchemaInfo[] { new SchemaInfo(GetCatalogName(), GetSchemaName(), null) };
 		}
 
@@ -50,7 +50,7 @@ namespace GoogleSheets {
 		public TableInfoList GetTables(string catalog, string schema, string table, string[] types, TableListOptions options) {
 			TableInfoList tables = new TableInfoList();
 			foreach (TableInfo info in GetTables(catalog, schema, table)) {
-				if (types != null && types.Length > 0 && Array.FindIndex(types, delegate(string t) { return Util.YP(t, info.GetTableType()); }) < 0) continue;
+				if (types != null && types.Length > 0 && Array.FindIndex(types, delegate(string t) { return ErrorContext.YP(t, info.GetTableType()); }) < 0) continue;
 				tables.Add(info);
 			}
 			if (options != null && options.sort) tables.Sort();
@@ -150,11 +150,11 @@ namespace GoogleSheets {
 		}
 	}
 
-	/// <summary>Matches a value against a pattern that Util.ToLikePattern made, any case.</summary>
+	/// <summary>Matches a value against a pattern that ErrorContext.ToLikePattern made, any case.</summary>
 	internal static class LikeMatcher {
 		public static bool IsMatch(string value, string pattern) { return value != null && Regex.IsMatch(value, pattern, RegexOptions.IgnoreCase | RegexOptions.Singleline); }
 		/// <summary>Whether a value matches a LIKE pattern ('%' any text, '_' one character).</summary>
-		public static bool C(string value, string like) { return IsMatch(value, Util.ToLikePattern(like)); }
+		public static bool C(string value, string like) { return IsMatch(value, ErrorContext.ToLikePattern(like)); }
 	}
 
 	/// <summary>
@@ -319,7 +319,7 @@ namespace GoogleSheets {
 		protected abstract string Field(T item, string property);
 
 		public void ApplyFilter(int kind, string pattern, string property) {
-			Regex like = new Regex(Util.ToLikePattern(pattern), RegexOptions.IgnoreCase | RegexOptions.Singleline);
+			Regex like = new Regex(ErrorContext.ToLikePattern(pattern), RegexOptions.IgnoreCase | RegexOptions.Singleline);
 			items.RemoveAll(delegate(T item) {
 				string value = Field(item, property);
 				return value == null || !like.IsMatch(value);
@@ -331,7 +331,7 @@ namespace GoogleSheets {
 		public IndexInfoList(IndexInfo[] values) : base(values) { }
 		public IndexInfo GetIndex(int i) { return items[i]; }
 		protected override string Field(IndexInfo item, string property) {
-			return Util.YP(property, "SchemaName") ? item.GetSchemaName() : Util.YP(property, "TableName") ? item.GetTableName() : item.GetIndexName();
+			return ErrorContext.YP(property, "SchemaName") ? item.GetSchemaName() : ErrorContext.YP(property, "TableName") ? item.GetTableName() : item.GetIndexName();
 		}
 	}
 
@@ -339,7 +339,7 @@ namespace GoogleSheets {
 		public ProcedureInfoList(SpInfo[] values) : base(values) { }
 		public SpInfo GetProcedure(int i) { return items[i]; }
 		protected override string Field(SpInfo item, string property) {
-			return Util.YP(property, "SchemaName") ? item.GetSchemaName() : Util.YP(property, "ProcedureType") ? item.GetProcedureType() : item.GetProcedureName();
+			return ErrorContext.YP(property, "SchemaName") ? item.GetSchemaName() : ErrorContext.YP(property, "ProcedureType") ? item.GetProcedureType() : item.GetProcedureName();
 		}
 	}
 
@@ -348,7 +348,7 @@ namespace GoogleSheets {
 		public SpParameterInfo GetParameter(int i) { return items[i]; }
 		public static implicit operator ParameterInfoList(SpParameterInfo[] values) { return new ParameterInfoList(values); }
 		protected override string Field(SpParameterInfo item, string property) {
-			return Util.YP(property, "SchemaName") ? item.GetSchemaName() : Util.YP(property, "ProcedureName") ? item.GetProcedureName() : item.GetParameterName();
+			return ErrorContext.YP(property, "SchemaName") ? item.GetSchemaName() : ErrorContext.YP(property, "ProcedureName") ? item.GetProcedureName() : item.GetParameterName();
 		}
 	}
 

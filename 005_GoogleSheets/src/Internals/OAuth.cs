@@ -23,16 +23,16 @@ namespace GoogleSheets {
 			IOAuthSettings tokens = new IOAuthSettings();
 			tokens.ClientId = context.HY("OAuthClientId");
 			tokens.ClientSecret = context.HY("OAuthClientSecret");
-			tokens.RedirectUri = Util.YI(context.HY("redirect_uri"), Util.YI(context.HY("CallbackURL"), "urn:ietf:wg:oauth:2.0:oob"));
-			tokens.Code = Util.YI(context.HY("code"), context.HY("Verifier"));
-			tokens.RefreshToken = Util.YI(context.HY("refreshToken"), context.HY("OAuthRefreshToken"));
+			tokens.RedirectUri = ErrorContext.YI(context.HY("redirect_uri"), ErrorContext.YI(context.HY("CallbackURL"), "urn:ietf:wg:oauth:2.0:oob"));
+			tokens.Code = ErrorContext.YI(context.HY("code"), context.HY("Verifier"));
+			tokens.RefreshToken = ErrorContext.YI(context.HY("refreshToken"), context.HY("OAuthRefreshToken"));
 			tokens.ProxyServer = context.HY("ProxyServer");
-			tokens.ProxyPort = Util.YD(context.HY("ProxyPort"), 80);
-			tokens.options.p("scope", Util.YI(context.HY("scope"), "https://www.googleapis.com/auth/spreadsheets https://www.googleapis.com/auth/drive"));
-			tokens.options.p("response_type", Util.YI(context.HY("response_type"), "CODE").ToLowerInvariant());
-			tokens.options.p("access_type", Util.YI(context.HY("access_type"), "OFFLINE").ToLowerInvariant());
-			tokens.options.p("approval_prompt", Util.YI(context.HY("approval_prompt"), "AUTO").ToLowerInvariant());
-			if (!Util.fY(context.HY("State"))) tokens.options.p("state", context.HY("State"));
+			tokens.ProxyPort = ErrorContext.YD(context.HY("ProxyPort"), 80);
+			tokens.options.p("scope", ErrorContext.YI(context.HY("scope"), "https://www.googleapis.com/auth/spreadsheets https://www.googleapis.com/auth/drive"));
+			tokens.options.p("response_type", ErrorContext.YI(context.HY("response_type"), "CODE").ToLowerInvariant());
+			tokens.options.p("access_type", ErrorContext.YI(context.HY("access_type"), "OFFLINE").ToLowerInvariant());
+			tokens.options.p("approval_prompt", ErrorContext.YI(context.HY("approval_prompt"), "AUTO").ToLowerInvariant());
+			if (!ErrorContext.fY(context.HY("State"))) tokens.options.p("state", context.HY("State"));
 			return tokens;
 		}
 
@@ -70,11 +70,11 @@ namespace GoogleSheets {
 
 		public static void F(IOAuthSettings tokens, IRequestContext context, bool throwOnError, int mode) {
 			StringBuilder form = new StringBuilder();
-			if (Util.YP(tokens.GetGrant(), "refresh")) {
+			if (ErrorContext.YP(tokens.GetGrant(), "refresh")) {
 				Add(form, "refresh_token", Required(tokens.RefreshToken, "OAuthRefreshToken"));
 				Add(form, "grant_type", "refresh_token");
 			} else {
-				if (Util.fY(tokens.Code) && mode == 1) tokens.Code = AwaitCode(tokens, context);
+				if (ErrorContext.fY(tokens.Code) && mode == 1) tokens.Code = AwaitCode(tokens, context);
 				Add(form, "code", Required(tokens.Code, "Verifier"));
 				Add(form, "redirect_uri", tokens.RedirectUri);
 				Add(form, "grant_type", "authorization_code");
@@ -83,7 +83,7 @@ namespace GoogleSheets {
 			Add(form, "client_secret", Required(tokens.ClientSecret, "OAuthClientSecret"));
 
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(TokenUrl);
-			if (!Util.fY(tokens.ProxyServer)) request.Proxy = new WebProxy(tokens.ProxyServer, tokens.ProxyPort);
+			if (!ErrorContext.fY(tokens.ProxyServer)) request.Proxy = new WebProxy(tokens.ProxyServer, tokens.ProxyPort);
 			request.Method = "POST";
 			request.ContentType = "application/x-www-form-urlencoded";
 			byte[] body = Encoding.UTF8.GetBytes(form.ToString());
@@ -99,7 +99,7 @@ namespace GoogleSheets {
 			}
 			tokens.AccessToken = Field(response, "access_token");
 			tokens.RefreshToken = Field(response, "refresh_token") ?? tokens.RefreshToken;
-			tokens.ExpiresIn = Util.YD(Field(response, "expires_in"), 0);
+			tokens.ExpiresIn = ErrorContext.YD(Field(response, "expires_in"), 0);
 		}
 
 		/// <summary>Opens the authorization URL and waits for the code at the callback URL.</summary>
@@ -117,7 +117,7 @@ namespace GoogleSheets {
 				HttpListenerContext answer = listener.EndGetContext(pending);
 				string code = answer.Request.QueryString["code"];
 				answer.Response.Close();
-				if (Util.fY(code)) throw new ApiException("500", "Timeout. Please try again.");
+				if (ErrorContext.fY(code)) throw new ApiException("500", "Timeout. Please try again.");
 				return code;
 			} finally {
 				listener.Close();
@@ -125,7 +125,7 @@ namespace GoogleSheets {
 		}
 
 		private static string Required(string value, string setting) {
-			if (Util.fY(value)) throw new ApiException("OAuth", "The " + setting + " must be specified.");
+			if (ErrorContext.fY(value)) throw new ApiException("OAuth", "The " + setting + " must be specified.");
 			return value;
 		}
 
@@ -137,7 +137,7 @@ namespace GoogleSheets {
 
 		/// <summary>A top-level field of a JSON object, as text (null when absent).</summary>
 		private static string Field(string json, string name) {
-			if (Util.fY(json)) return null;
+			if (ErrorContext.fY(json)) return null;
 			using (XmlDictionaryReader reader = JsonReaderWriterFactory.CreateJsonReader(Encoding.UTF8.GetBytes(json), XmlDictionaryReaderQuotas.Max)) {
 				XmlDocument document = new XmlDocument();
 				try { document.Load(reader); } catch (XmlException) { return null; }

@@ -75,8 +75,8 @@ namespace GoogleSheets {
 		/// <summary>Writes the URL, method and read paths of the settings into the request item, as the HTTP step reads them.</summary>
 		internal static void WriteSettings(Item request, RequestSettings settings) {
 			if (settings == null) return;
-			if (!Util.fY(settings.GetUrl())) request.YT("url", settings.GetUrl());
-			if (!Util.fY(settings.GetRequestType())) request.YT("requesttype", settings.GetRequestType());
+			if (!ErrorContext.fY(settings.GetUrl())) request.YT("url", settings.GetUrl());
+			if (!ErrorContext.fY(settings.GetRequestType())) request.YT("requesttype", settings.GetRequestType());
 			if (request.HG("repeatelementxpath") == 0)
 				foreach (string path in settings.GetRepeatElements()) request.YT("repeatelementxpath#", path);
 			if (request.HG("aggregatepath") == 0)
@@ -208,11 +208,11 @@ namespace GoogleSheets {
 		}
 
 		private static IApiMethod Resolve(string name, Item request) {
-			if (Util.fY(name)) return null;
+			if (ErrorContext.fY(name)) return null;
 			switch (name.ToLowerInvariant()) {
 				case "googleauthgetoauthauthorizationurl": return new OAuthUrlHandler();
 				case "googleauthgetoauthaccesstoken":
-					return Util.fY(request.Hr("code")) && !Util.fY(request.Hr("refreshToken")) ? (IApiMethod)new TokenRefreshHandler() : new OAuthConnectHandler();
+					return ErrorContext.fY(request.Hr("code")) && !ErrorContext.fY(request.Hr("refreshToken")) ? (IApiMethod)new TokenRefreshHandler() : new OAuthConnectHandler();
 				case "googlesheetaddsheet": return new AddSheetAction();
 				case "googlesheetdeletesheet": return new DeleteSheetAction();
 				case "googlesheetcopysheet": return new CopySheetAction();

@@ -25,14 +25,14 @@ namespace GoogleSheets {
 		public void F(bool value) { }
 		/// <summary>The format of the responses: JSON only.</summary>
 		public void dc(string format) {
-			if (!Util.YP(format, "json")) throw new ApiException("500", "Only JSON responses are read, not " + format + ".");
+			if (!ErrorContext.YP(format, "json")) throw new ApiException("500", "Only JSON responses are read, not " + format + ".");
 		}
 
 		/// <summary>The reader of error responses, and the response headers.</summary>
 		public void q(object errorReader) { reader = errorReader; }
 		public void p(string header) { headers.Add(header); }
 
-		public void X(string repeat) { if (!Util.fY(repeat)) repeats.Add(repeat); }
+		public void X(string repeat) { if (!ErrorContext.fY(repeat)) repeats.Add(repeat); }
 		public void s(ExpressionList<string> list) { for (int i = 0; i < list.GetCount(); i++) X(list.ItemAt(i)); }
 		public void t(ObjectMap map) { if (map != null) aggregates = map; }
 		/// <summary>The delimited paths: their values are read as the element map's.</summary>

@@ -63,7 +63,7 @@ namespace GoogleSheets {
 
 	/// <summary>Changes a column name from a header row into a simple name (letters, digits and '_').</summary>
 	internal sealed class NameNormalizer {
-		public string Y(string name) { return Util.fH(name); }
+		public string Y(string name) { return ErrorContext.fH(name); }
 	}
 
 	/// <summary>The base of a set of mode constants that a subclass assigns (ModeConstants).</summary>
@@ -79,7 +79,7 @@ namespace GoogleSheets {
 		protected internal abstract string GetKey(T item);
 	}
 
-	internal static partial class Util {
+	internal static partial class ErrorContext {
 		/// <summary>Values as one comma-separated list, each as a CSV field.</summary>
 		public static string al(string[] values) {
 			StringBuilder text = new StringBuilder();

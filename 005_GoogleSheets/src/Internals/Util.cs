@@ -10,7 +10,7 @@ namespace GoogleSheets {
 	/// case-insensitive comparison, parsing with a default, splitting, joining, formatting and
 	/// escaping.
 	/// </summary>
-	internal static partial class Util {
+	internal static partial class ErrorContext {
 		public static bool fY(string value) { return string.IsNullOrEmpty(value); }
 		public static bool IsNullOrEmpty(string value) { return string.IsNullOrEmpty(value); }
 		public static bool IsEmpty(string value) { return string.IsNullOrEmpty(value); }
@@ -283,7 +283,7 @@ namespace GoogleSheets {
 		public static string Substring(string value, int begin, int end) { return value.Substring(begin, end - begin); }
 		public static string SubstringFrom(string value, int begin) { return value.Substring(begin); }
 		public static string q(TextBuilder value, int begin, int end) { return value.ToString().Substring(begin, end - begin); }
-		public static string[] m(string value, string separator) { return Util.KY(value, separator); }
+		public static string[] m(string value, string separator) { return ErrorContext.KY(value, separator); }
 		/// <summary>The parts of a text between the separators.</summary>
 		public static string[] Substring(string value, string separator) { return value.Split(new string[] { separator }, StringSplitOptions.None); }
 		public static string m(string value, int begin, int end) { return Substring(value, begin, end); }
@@ -334,7 +334,7 @@ namespace GoogleSheets {
 			string v = value.Trim();
 			return v.Equals("true", StringComparison.OrdinalIgnoreCase) || v.Equals("yes", StringComparison.OrdinalIgnoreCase) || v == "1" || v.Equals("on", StringComparison.OrdinalIgnoreCase);
 		}
-		public static int ToInt(string value) { return Util.YD(value, 0); }
+		public static int ToInt(string value) { return ErrorContext.YD(value, 0); }
 		/// <summary>A whole number as long; throws when the text is none.</summary>
 		public static long ToLong(string value) { return long.Parse(value.Trim(), System.Globalization.CultureInfo.InvariantCulture); }
 	}

@@ -50,7 +50,7 @@ namespace GoogleSheets {
 		public string GetName() { return name; }
 		public string GetString() { return value ?? ""; }
 		public bool GetBool() { return BoolParser.IsTrue(value); }
-		public int GetInt() { return Util.YD(value, 0); }
+		public int GetInt() { return ErrorContext.YD(value, 0); }
 		/// <summary>The crypto component's names: p IsName, O IsGet, I the text, L the flag, C the number, F the long number.</summary>
 		public bool p(string other) { return IsName(other); }
 		public bool O() { return IsGet(); }
@@ -175,10 +175,10 @@ namespace GoogleSheets {
 
 		/// <summary>Connects to the remote host (through the firewall, if any).</summary>
 		public void OpenConnection(bool wait, bool notify) {
-			if (Util.fY(remoteHost)) throw new ComponentException(202, "No remote host is set.");
+			if (ErrorContext.fY(remoteHost)) throw new ComponentException(202, "No remote host is set.");
 			try {
-				if (firewallType >= 2 && !Util.fY(firewallHost)) throw new ComponentException(202, "A SOCKS firewall is not supported; use a tunnelling firewall.");
-				bool tunnel = firewallType == 1 && !Util.fY(firewallHost);
+				if (firewallType >= 2 && !ErrorContext.fY(firewallHost)) throw new ComponentException(202, "A SOCKS firewall is not supported; use a tunnelling firewall.");
+				bool tunnel = firewallType == 1 && !ErrorContext.fY(firewallHost);
 				client = new TcpClient();
 				client.ReceiveTimeout = client.SendTimeout = timeout * 1000;
 				client.Connect(tunnel ? firewallHost : remoteHost, tunnel ? (firewallPort > 0 ? firewallPort : 80) : remotePort);
@@ -197,7 +197,7 @@ namespace GoogleSheets {
 
 		private void Tunnel() {
 			StringBuilder request = new StringBuilder("CONNECT " + remoteHost + ":" + remotePort + " HTTP/1.1\r\nHost: " + remoteHost + ":" + remotePort + "\r\n");
-			if (!Util.fY(firewallUser)) request.Append("Proxy-Authorization: Basic " + Convert.ToBase64String(Encoding.UTF8.GetBytes(firewallUser + ":" + firewallPassword)) + "\r\n");
+			if (!ErrorContext.fY(firewallUser)) request.Append("Proxy-Authorization: Basic " + Convert.ToBase64String(Encoding.UTF8.GetBytes(firewallUser + ":" + firewallPassword)) + "\r\n");
 			byte[] data = Encoding.ASCII.GetBytes(request.Append("\r\n").ToString());
 			stream.Write(data, 0, data.Length);
 			StringBuilder reply = new StringBuilder();
@@ -298,7 +298,7 @@ namespace GoogleSheets {
 		protected internal string UnwrapKerberosToken(string token, string user) { return GetAuthToken("Kerberos", user, null, null, token); }
 
 		private void Record(byte[] data) {
-			if (!Util.fY(recordFile)) using (FileStream file = new FileStream(recordFile, FileMode.Append, FileAccess.Write)) file.Write(data, 0, data.Length);
+			if (!ErrorContext.fY(recordFile)) using (FileStream file = new FileStream(recordFile, FileMode.Append, FileAccess.Write)) file.Write(data, 0, data.Length);
 		}
 	}
 
@@ -383,7 +383,7 @@ namespace GoogleSheets {
 		public void Open(string folder, IStream output, bool overwrite) {
 			OutputStream = output;
 			if (output == null) {
-				string path = Path.Combine(Util.fY(folder) ? "." : folder, Path.GetFileName(FileName));
+				string path = Path.Combine(ErrorContext.fY(folder) ? "." : folder, Path.GetFileName(FileName));
 				if (File.Exists(path) && !overwrite) throw new ComponentException(611, "The file " + path + " exists.");
 				file = new FileStream(path, FileMode.Create, FileAccess.Write);
 			}

@@ -22,7 +22,7 @@ namespace GoogleSheets {
 
 		/// <summary>The encoding of names and passwords.</summary>
 		internal static Encoding NameEncoding(string encoding) {
-			return Util.fY(encoding) ? new UTF8Encoding(false) : Encoding.GetEncoding(encoding);
+			return ErrorContext.fY(encoding) ? new UTF8Encoding(false) : Encoding.GetEncoding(encoding);
 		}
 	}
 
@@ -136,7 +136,7 @@ namespace GoogleSheets {
 				Q[index] = !entry.IsInArchive();
 				if (!Q[index]) continue;
 				if (entry.Rh() != null && entry.Rh().lk()) V += entry.Rh().t.Length;
-				else if (!Util.fY(entry.C())) V += new FilePath(entry.C()).L();
+				else if (!ErrorContext.fY(entry.C())) V += new FilePath(entry.C()).L();
 			}
 		}
 
@@ -167,7 +167,7 @@ namespace GoogleSheets {
 
 		/// <summary>Whether a path names a folder.</summary>
 		protected internal bool O(string path) {
-			if (Util.fY(path)) return false;
+			if (ErrorContext.fY(path)) return false;
 			return path.EndsWith("/") || path.EndsWith("\\") || Directory.Exists(path);
 		}
 
@@ -195,7 +195,7 @@ namespace GoogleSheets {
 
 		/// <summary>Writes an entry's data to its file under the extract folder; false when nothing was written.</summary>
 		protected internal bool o(string path, string name, ArchiveStream data, long modified, int index) {
-			string target = Y + (Util.fY(path) ? z(name) : path);
+			string target = Y + (ErrorContext.fY(path) ? z(name) : path);
 			string folder = Path.GetDirectoryName(Path.GetFullPath(target));
 			if (!Directory.Exists(folder)) Directory.CreateDirectory(folder);
 			byte[] buffer = new byte[cgy];
@@ -242,7 +242,7 @@ namespace GoogleSheets {
 		public bool C(string name) { return string.Equals(Name, name, StringComparison.OrdinalIgnoreCase); }
 		public bool s() { return value == null; }
 		public string E() { return value ?? ""; }
-		public bool m() { return Util.Ys(value, false); }
+		public bool m() { return ErrorContext.Ys(value, false); }
 		public int R() { return int.Parse(value.Trim(), CultureInfo.InvariantCulture); }
 		public long I() { return long.Parse(value.Trim(), CultureInfo.InvariantCulture); }
 		public int F() { return index; }
@@ -594,7 +594,7 @@ namespace GoogleSheets {
 			B0();
 			current = header;
 			header.Offset = position;
-			header.Flags = 8 | (Util.fY(encoding) ? 0x800 : 0);
+			header.Flags = 8 | (ErrorContext.fY(encoding) ? 0x800 : 0);
 			bool aes = header.Encrypted && header.Algorithm != 0;
 			if (header.Encrypted) header.Flags |= 1;
 			byte[] name = ArchiveOptionsBase.NameEncoding(encoding).GetBytes(header.Name);
@@ -617,7 +617,7 @@ namespace GoogleSheets {
 			crc = new Crc32Calculator();
 			cipher = null;
 			if (header.Encrypted) {
-				byte[] password = Util.fY(header.Encoding) ? ByteConverter.BV(header.Password) : ByteConverter.iR(header.Password, header.Encoding);
+				byte[] password = ErrorContext.fY(header.Encoding) ? ByteConverter.BV(header.Password) : ByteConverter.iR(header.Password, header.Encoding);
 				if (aes) {
 					byte[] salt = header.Salt;
 					int saltLength = 4 + 4 * Math.Max(1, Math.Min(3, header.Algorithm));

@@ -82,13 +82,13 @@ namespace System.Data.CData.GoogleSheets {
         // The key name is first found with a cheap case-insensitive substring test, so connection
         // strings that never mention it skip the parse. Any exception from parsing is swallowed,
         // and the constructor then goes on to the runtime-key and licence-manager checks below.
-        if (!Util.IsNullOrEmpty(connectionString) && connectionString.IndexOf("OEMKey", StringComparison.CurrentCultureIgnoreCase) > -1) {
+        if (!ErrorContext.IsNullOrEmpty(connectionString) && connectionString.IndexOf("OEMKey", StringComparison.CurrentCultureIgnoreCase) > -1) {
           ConnectionInfoParser parser = new ConnectionInfoParser(connectionString);
           LicenseRecord entry;
           // Entries are read in order and only the first entry whose key matches OEMKey is looked
           // at. Later duplicates of that key are never read.
           while ((entry = parser.Next()) != null) {
-            if (Util.Eq("OEMKey", entry.Key)) {
+            if (ErrorContext.Eq("OEMKey", entry.Key)) {
               string oemKey = entry.Value;
               if (oemKey != null) {
                 // An accepted key marks the runtime check as passed and returns at once.
@@ -297,7 +297,7 @@ namespace System.Data.CData.GoogleSheets {
       get {
         String catalog = DataConnection.GetCatalogName();
         // An empty catalog name is reported as null, not as an empty string.
-        if (Util.IsNullOrEmpty(catalog))
+        if (ErrorContext.IsNullOrEmpty(catalog))
           return null;
         return catalog;
       }
@@ -518,7 +518,7 @@ namespace System.Data.CData.GoogleSheets {
           // Without the trial checker, an OEMKey property that passes IsCDataKey skips validation.
           // A missing key or a rejected one both run the runtime-key check.
           String key = connectionHandle.GetConnectionProperty("OEMKey");
-          if (!Util.IsNullOrEmpty(key)) {
+          if (!ErrorContext.IsNullOrEmpty(key)) {
             if (!RuntimeLicenseChecker.IsCDataKey(key)) {
               RuntimeLicenseChecker.Validate(14, typeof(GoogleSheetsConnection), rtk, ref daysLeft);
             }
@@ -558,11 +558,11 @@ namespace System.Data.CData.GoogleSheets {
       // Names are normalized the same way as in InitializeProperties, so lookups match. Add on a
       // Hashtable throws when the name already exists, so each property can be set only once, and
       // a default already loaded by InitializeProperties cannot be replaced this way.
-      connectionProperties.Add(Util.SpacelessNormalize(name), value);
+      connectionProperties.Add(ErrorContext.SpacelessNormalize(name), value);
       // Only names beginning with "_modify_" reach a handle that already exists, as strings. The
       // prefix test uses the raw name, not the normalized one.
       if (connectionHandle != null && name.StartsWith("_modify_"))
-        connectionHandle.SetConnectionProperty(Util.SpacelessNormalize(name), String.Concat(value));
+        connectionHandle.SetConnectionProperty(ErrorContext.SpacelessNormalize(name), String.Concat(value));
     }
 
     /// <summary>
@@ -666,169 +666,169 @@ namespace System.Data.CData.GoogleSheets {
       GoogleSheetsConnectionStringBuilder options = (GoogleSheetsConnectionStringBuilder)ConnString;
 
       // If we already have an initialized property set, don't
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("APIKey")))
-        connectionProperties.Add(Util.SpacelessNormalize("APIKey"), options.APIKey.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("APIKey")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("APIKey"), options.APIKey.ToString());
       // Every builder value is stored as its ToString() result, so the handle reads all of them as
       // strings and converts them itself.
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("AutoAdjustRange")))
-        connectionProperties.Add(Util.SpacelessNormalize("AutoAdjustRange"), options.AutoAdjustRange.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("AutoCache")))
-        connectionProperties.Add(Util.SpacelessNormalize("AutoCache"), options.AutoCache.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("CacheConnection")))
-        connectionProperties.Add(Util.SpacelessNormalize("CacheConnection"), options.CacheConnection.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("CacheLocation")))
-        connectionProperties.Add(Util.SpacelessNormalize("CacheLocation"), options.CacheLocation.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("CacheMetadata")))
-        connectionProperties.Add(Util.SpacelessNormalize("CacheMetadata"), options.CacheMetadata.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("CacheProvider")))
-        connectionProperties.Add(Util.SpacelessNormalize("CacheProvider"), options.CacheProvider.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("CacheTolerance")))
-        connectionProperties.Add(Util.SpacelessNormalize("CacheTolerance"), options.CacheTolerance.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("ConnectionLifeTime")))
-        connectionProperties.Add(Util.SpacelessNormalize("ConnectionLifeTime"), options.ConnectionLifeTime.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("DateTimeRenderOption")))
-        connectionProperties.Add(Util.SpacelessNormalize("DateTimeRenderOption"), options.DateTimeRenderOption.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("DefineTables")))
-        connectionProperties.Add(Util.SpacelessNormalize("DefineTables"), options.DefineTables.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("DeleteRowOrColumn")))
-        connectionProperties.Add(Util.SpacelessNormalize("DeleteRowOrColumn"), options.DeleteRowOrColumn.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("FirewallPassword")))
-        connectionProperties.Add(Util.SpacelessNormalize("FirewallPassword"), options.FirewallPassword.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("FirewallPort")))
-        connectionProperties.Add(Util.SpacelessNormalize("FirewallPort"), options.FirewallPort.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("FirewallServer")))
-        connectionProperties.Add(Util.SpacelessNormalize("FirewallServer"), options.FirewallServer.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("FirewallType")))
-        connectionProperties.Add(Util.SpacelessNormalize("FirewallType"), options.FirewallType.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("FirewallUser")))
-        connectionProperties.Add(Util.SpacelessNormalize("FirewallUser"), options.FirewallUser.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("FolderId")))
-        connectionProperties.Add(Util.SpacelessNormalize("FolderId"), options.FolderId.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("FolderName")))
-        connectionProperties.Add(Util.SpacelessNormalize("FolderName"), options.FolderName.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("Header")))
-        connectionProperties.Add(Util.SpacelessNormalize("Header"), options.Header.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("InitiateOAuth")))
-        connectionProperties.Add(Util.SpacelessNormalize("InitiateOAuth"), options.InitiateOAuth.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("InsertDataOption")))
-        connectionProperties.Add(Util.SpacelessNormalize("InsertDataOption"), options.InsertDataOption.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("Location")))
-        connectionProperties.Add(Util.SpacelessNormalize("Location"), options.Location.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("Logfile")))
-        connectionProperties.Add(Util.SpacelessNormalize("Logfile"), options.Logfile.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("MaxLogFileCount")))
-        connectionProperties.Add(Util.SpacelessNormalize("MaxLogFileCount"), options.MaxLogFileCount.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("MaxLogFileSize")))
-        connectionProperties.Add(Util.SpacelessNormalize("MaxLogFileSize"), options.MaxLogFileSize.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("MaxRows")))
-        connectionProperties.Add(Util.SpacelessNormalize("MaxRows"), options.MaxRows.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("NullValueMode")))
-        connectionProperties.Add(Util.SpacelessNormalize("NullValueMode"), options.NullValueMode.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("OAuthAccessToken")))
-        connectionProperties.Add(Util.SpacelessNormalize("OAuthAccessToken"), options.OAuthAccessToken.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("OAuthClientId")))
-        connectionProperties.Add(Util.SpacelessNormalize("OAuthClientId"), options.OAuthClientId.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("OAuthClientSecret")))
-        connectionProperties.Add(Util.SpacelessNormalize("OAuthClientSecret"), options.OAuthClientSecret.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("OAuthJWTCert")))
-        connectionProperties.Add(Util.SpacelessNormalize("OAuthJWTCert"), options.OAuthJWTCert.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("OAuthJWTCertPassword")))
-        connectionProperties.Add(Util.SpacelessNormalize("OAuthJWTCertPassword"), options.OAuthJWTCertPassword.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("OAuthJWTCertSubject")))
-        connectionProperties.Add(Util.SpacelessNormalize("OAuthJWTCertSubject"), options.OAuthJWTCertSubject.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("OAuthJWTCertType")))
-        connectionProperties.Add(Util.SpacelessNormalize("OAuthJWTCertType"), options.OAuthJWTCertType.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("OAuthJWTIssuer")))
-        connectionProperties.Add(Util.SpacelessNormalize("OAuthJWTIssuer"), options.OAuthJWTIssuer.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("OAuthJWTSubject")))
-        connectionProperties.Add(Util.SpacelessNormalize("OAuthJWTSubject"), options.OAuthJWTSubject.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("OAuthRefreshToken")))
-        connectionProperties.Add(Util.SpacelessNormalize("OAuthRefreshToken"), options.OAuthRefreshToken.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("OAuthSettingsLocation")))
-        connectionProperties.Add(Util.SpacelessNormalize("OAuthSettingsLocation"), options.OAuthSettingsLocation.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("OAuthVerifier")))
-        connectionProperties.Add(Util.SpacelessNormalize("OAuthVerifier"), options.OAuthVerifier.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("Offline")))
-        connectionProperties.Add(Util.SpacelessNormalize("Offline"), options.Offline.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("Orientation")))
-        connectionProperties.Add(Util.SpacelessNormalize("Orientation"), options.Orientation.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("Other")))
-        connectionProperties.Add(Util.SpacelessNormalize("Other"), options.Other.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("PageSize")))
-        connectionProperties.Add(Util.SpacelessNormalize("PageSize"), options.PageSize.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("PercentageToDecimal")))
-        connectionProperties.Add(Util.SpacelessNormalize("PercentageToDecimal"), options.PercentageToDecimal.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("PoolIdleTimeout")))
-        connectionProperties.Add(Util.SpacelessNormalize("PoolIdleTimeout"), options.PoolIdleTimeout.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("PoolMaxSize")))
-        connectionProperties.Add(Util.SpacelessNormalize("PoolMaxSize"), options.PoolMaxSize.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("PoolMinSize")))
-        connectionProperties.Add(Util.SpacelessNormalize("PoolMinSize"), options.PoolMinSize.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("PoolWaitTime")))
-        connectionProperties.Add(Util.SpacelessNormalize("PoolWaitTime"), options.PoolWaitTime.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("PrimaryKeyIdentifier")))
-        connectionProperties.Add(Util.SpacelessNormalize("PrimaryKeyIdentifier"), options.PrimaryKeyIdentifier.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("ProxyAuthScheme")))
-        connectionProperties.Add(Util.SpacelessNormalize("ProxyAuthScheme"), options.ProxyAuthScheme.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("ProxyAutoDetect")))
-        connectionProperties.Add(Util.SpacelessNormalize("ProxyAutoDetect"), options.ProxyAutoDetect.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("ProxyExceptions")))
-        connectionProperties.Add(Util.SpacelessNormalize("ProxyExceptions"), options.ProxyExceptions.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("ProxyPassword")))
-        connectionProperties.Add(Util.SpacelessNormalize("ProxyPassword"), options.ProxyPassword.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("ProxyPort")))
-        connectionProperties.Add(Util.SpacelessNormalize("ProxyPort"), options.ProxyPort.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("ProxyServer")))
-        connectionProperties.Add(Util.SpacelessNormalize("ProxyServer"), options.ProxyServer.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("ProxySSLType")))
-        connectionProperties.Add(Util.SpacelessNormalize("ProxySSLType"), options.ProxySSLType.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("ProxyUser")))
-        connectionProperties.Add(Util.SpacelessNormalize("ProxyUser"), options.ProxyUser.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("PseudoColumns")))
-        connectionProperties.Add(Util.SpacelessNormalize("PseudoColumns"), options.PseudoColumns.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("Readonly")))
-        connectionProperties.Add(Util.SpacelessNormalize("Readonly"), options.Readonly.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("RowScanDepth")))
-        connectionProperties.Add(Util.SpacelessNormalize("RowScanDepth"), options.RowScanDepth.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("RTK")))
-        connectionProperties.Add(Util.SpacelessNormalize("RTK"), options.RTK.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("ShowEmptyRows")))
-        connectionProperties.Add(Util.SpacelessNormalize("ShowEmptyRows"), options.ShowEmptyRows.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("ShowTrashedFiles")))
-        connectionProperties.Add(Util.SpacelessNormalize("ShowTrashedFiles"), options.ShowTrashedFiles.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("Spreadsheet")))
-        connectionProperties.Add(Util.SpacelessNormalize("Spreadsheet"), options.Spreadsheet.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("SSLServerCert")))
-        connectionProperties.Add(Util.SpacelessNormalize("SSLServerCert"), options.SSLServerCert.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("SupportEnhancedSQL")))
-        connectionProperties.Add(Util.SpacelessNormalize("SupportEnhancedSQL"), options.SupportEnhancedSQL.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("Tables")))
-        connectionProperties.Add(Util.SpacelessNormalize("Tables"), options.Tables.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("TeamDriveSupport")))
-        connectionProperties.Add(Util.SpacelessNormalize("TeamDriveSupport"), options.TeamDriveSupport.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("Timeout")))
-        connectionProperties.Add(Util.SpacelessNormalize("Timeout"), options.Timeout.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("TypeDetectionScheme")))
-        connectionProperties.Add(Util.SpacelessNormalize("TypeDetectionScheme"), options.TypeDetectionScheme.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("UseConnectionPooling")))
-        connectionProperties.Add(Util.SpacelessNormalize("UseConnectionPooling"), options.UseConnectionPooling.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("UseSimpleNames")))
-        connectionProperties.Add(Util.SpacelessNormalize("UseSimpleNames"), options.UseSimpleNames.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("ValueInputOption")))
-        connectionProperties.Add(Util.SpacelessNormalize("ValueInputOption"), options.ValueInputOption.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("ValueRenderOption")))
-        connectionProperties.Add(Util.SpacelessNormalize("ValueRenderOption"), options.ValueRenderOption.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("Verbosity")))
-        connectionProperties.Add(Util.SpacelessNormalize("Verbosity"), options.Verbosity.ToString());
-      if (!connectionProperties.ContainsKey(Util.SpacelessNormalize("Views")))
-        connectionProperties.Add(Util.SpacelessNormalize("Views"), options.Views.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("AutoAdjustRange")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("AutoAdjustRange"), options.AutoAdjustRange.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("AutoCache")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("AutoCache"), options.AutoCache.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("CacheConnection")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("CacheConnection"), options.CacheConnection.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("CacheLocation")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("CacheLocation"), options.CacheLocation.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("CacheMetadata")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("CacheMetadata"), options.CacheMetadata.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("CacheProvider")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("CacheProvider"), options.CacheProvider.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("CacheTolerance")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("CacheTolerance"), options.CacheTolerance.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("ConnectionLifeTime")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("ConnectionLifeTime"), options.ConnectionLifeTime.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("DateTimeRenderOption")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("DateTimeRenderOption"), options.DateTimeRenderOption.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("DefineTables")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("DefineTables"), options.DefineTables.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("DeleteRowOrColumn")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("DeleteRowOrColumn"), options.DeleteRowOrColumn.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("FirewallPassword")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("FirewallPassword"), options.FirewallPassword.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("FirewallPort")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("FirewallPort"), options.FirewallPort.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("FirewallServer")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("FirewallServer"), options.FirewallServer.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("FirewallType")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("FirewallType"), options.FirewallType.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("FirewallUser")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("FirewallUser"), options.FirewallUser.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("FolderId")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("FolderId"), options.FolderId.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("FolderName")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("FolderName"), options.FolderName.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("Header")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("Header"), options.Header.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("InitiateOAuth")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("InitiateOAuth"), options.InitiateOAuth.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("InsertDataOption")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("InsertDataOption"), options.InsertDataOption.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("Location")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("Location"), options.Location.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("Logfile")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("Logfile"), options.Logfile.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("MaxLogFileCount")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("MaxLogFileCount"), options.MaxLogFileCount.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("MaxLogFileSize")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("MaxLogFileSize"), options.MaxLogFileSize.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("MaxRows")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("MaxRows"), options.MaxRows.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("NullValueMode")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("NullValueMode"), options.NullValueMode.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("OAuthAccessToken")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("OAuthAccessToken"), options.OAuthAccessToken.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("OAuthClientId")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("OAuthClientId"), options.OAuthClientId.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("OAuthClientSecret")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("OAuthClientSecret"), options.OAuthClientSecret.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("OAuthJWTCert")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("OAuthJWTCert"), options.OAuthJWTCert.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("OAuthJWTCertPassword")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("OAuthJWTCertPassword"), options.OAuthJWTCertPassword.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("OAuthJWTCertSubject")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("OAuthJWTCertSubject"), options.OAuthJWTCertSubject.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("OAuthJWTCertType")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("OAuthJWTCertType"), options.OAuthJWTCertType.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("OAuthJWTIssuer")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("OAuthJWTIssuer"), options.OAuthJWTIssuer.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("OAuthJWTSubject")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("OAuthJWTSubject"), options.OAuthJWTSubject.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("OAuthRefreshToken")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("OAuthRefreshToken"), options.OAuthRefreshToken.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("OAuthSettingsLocation")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("OAuthSettingsLocation"), options.OAuthSettingsLocation.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("OAuthVerifier")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("OAuthVerifier"), options.OAuthVerifier.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("Offline")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("Offline"), options.Offline.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("Orientation")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("Orientation"), options.Orientation.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("Other")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("Other"), options.Other.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("PageSize")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("PageSize"), options.PageSize.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("PercentageToDecimal")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("PercentageToDecimal"), options.PercentageToDecimal.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("PoolIdleTimeout")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("PoolIdleTimeout"), options.PoolIdleTimeout.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("PoolMaxSize")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("PoolMaxSize"), options.PoolMaxSize.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("PoolMinSize")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("PoolMinSize"), options.PoolMinSize.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("PoolWaitTime")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("PoolWaitTime"), options.PoolWaitTime.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("PrimaryKeyIdentifier")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("PrimaryKeyIdentifier"), options.PrimaryKeyIdentifier.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("ProxyAuthScheme")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("ProxyAuthScheme"), options.ProxyAuthScheme.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("ProxyAutoDetect")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("ProxyAutoDetect"), options.ProxyAutoDetect.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("ProxyExceptions")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("ProxyExceptions"), options.ProxyExceptions.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("ProxyPassword")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("ProxyPassword"), options.ProxyPassword.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("ProxyPort")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("ProxyPort"), options.ProxyPort.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("ProxyServer")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("ProxyServer"), options.ProxyServer.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("ProxySSLType")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("ProxySSLType"), options.ProxySSLType.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("ProxyUser")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("ProxyUser"), options.ProxyUser.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("PseudoColumns")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("PseudoColumns"), options.PseudoColumns.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("Readonly")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("Readonly"), options.Readonly.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("RowScanDepth")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("RowScanDepth"), options.RowScanDepth.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("RTK")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("RTK"), options.RTK.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("ShowEmptyRows")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("ShowEmptyRows"), options.ShowEmptyRows.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("ShowTrashedFiles")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("ShowTrashedFiles"), options.ShowTrashedFiles.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("Spreadsheet")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("Spreadsheet"), options.Spreadsheet.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("SSLServerCert")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("SSLServerCert"), options.SSLServerCert.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("SupportEnhancedSQL")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("SupportEnhancedSQL"), options.SupportEnhancedSQL.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("Tables")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("Tables"), options.Tables.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("TeamDriveSupport")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("TeamDriveSupport"), options.TeamDriveSupport.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("Timeout")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("Timeout"), options.Timeout.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("TypeDetectionScheme")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("TypeDetectionScheme"), options.TypeDetectionScheme.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("UseConnectionPooling")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("UseConnectionPooling"), options.UseConnectionPooling.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("UseSimpleNames")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("UseSimpleNames"), options.UseSimpleNames.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("ValueInputOption")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("ValueInputOption"), options.ValueInputOption.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("ValueRenderOption")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("ValueRenderOption"), options.ValueRenderOption.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("Verbosity")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("Verbosity"), options.Verbosity.ToString());
+      if (!connectionProperties.ContainsKey(ErrorContext.SpacelessNormalize("Views")))
+        connectionProperties.Add(ErrorContext.SpacelessNormalize("Views"), options.Views.ToString());
       // add any undocumented properties to the ConnectionStringSettings
       foreach (KeyValuePair<string, string> item in options.UndocumentedProperties) {
 
         // Undocumented properties are added without the ContainsKey guard that the named settings
         // use, so a name that is already present makes Hashtable.Add throw. This also happens when
         // Initialize runs after Open has already filled the table.
-        connectionProperties.Add(Util.SpacelessNormalize(item.Key), item.Value);
+        connectionProperties.Add(ErrorContext.SpacelessNormalize(item.Key), item.Value);
       }
     }
 
