@@ -79,9 +79,12 @@ Public Class Cache
                                 Dim FileStream As New FileStream(aFile.FullName, FileMode.Open)
                                 Dim _CacheData As New DataSet
 
-                                _CacheData.ReadXml(FileStream)
-                                FileStream.Close()
-                                FileStream.Dispose()
+                                Try
+                                    _CacheData.ReadXml(FileStream)
+                                Finally
+                                    FileStream.Close()
+                                    FileStream.Dispose()
+                                End Try
 
                                 'Does the loaded data have our default form
                                 If _CacheData.Tables.Count = 2 Then
@@ -137,9 +140,12 @@ Public Class Cache
                             Dim FileStream As New FileStream(aFile.FullName, FileMode.Open)
                             Dim _CacheData As New DataSet
 
-                            _CacheData.ReadXml(FileStream)
-                            FileStream.Close()
-                            FileStream.Dispose()
+                            Try
+                                _CacheData.ReadXml(FileStream)
+                            Finally
+                                FileStream.Close()
+                                FileStream.Dispose()
+                            End Try
 
                             'Does the loaded data have our default form
                             If _CacheData.Tables.Count = 2 Then
@@ -202,9 +208,12 @@ Public Class Cache
                     Dim FileStream As New FileStream(CacheFile, FileMode.Open)
                     Dim _CacheData As New DataSet
                     LogMessageToFile("Reading cache from file " & CacheFile)
-                    _CacheData.ReadXml(FileStream)
-                    FileStream.Close()
-                    FileStream.Dispose()
+                    Try
+                        _CacheData.ReadXml(FileStream)
+                    Finally
+                        FileStream.Close()
+                        FileStream.Dispose()
+                    End Try
 
                     'Does the loaded data have our default form
                     If _CacheData.Tables.Count = 2 Then
