@@ -115,12 +115,17 @@ Partial Public Class Connections
                 Next
             Next
 
-            ' Text file connections are written without reading any child nodes. Only the
-            ' connection entries themselves end up in the list.
+            ' Text file connections are written together with the queries under each connection.
             For Each tnConnection As TreeNode In tnTextfile.Nodes
                 Dim dcConnection As DataConnection = CType(tnConnection.Tag, DataConnection)
                 dcConnection.Name = tnConnection.Text
                 dcReturn.Add(dcConnection)
+                For Each tnQuery As TreeNode In tnConnection.Nodes
+                    Dim dcQuery As DataConnection = CType(tnQuery.Tag, DataConnection)
+                    dcQuery.ConnectionID = dcConnection.ID
+                    dcQuery.Name = tnQuery.Text
+                    dcReturn.Add(dcQuery)
+                Next
             Next
 
             For Each tnConnection As TreeNode In tnXML.Nodes
@@ -143,14 +148,26 @@ Partial Public Class Connections
                     Dim dcConnection As DataConnection = CType(tnConnection.Tag, DataConnection)
                     dcConnection.Name = tnConnection.Text
                     dcReturn.Add(dcConnection)
+                    For Each tnQuery As TreeNode In tnConnection.Nodes
+                        Dim dcQuery As DataConnection = CType(tnQuery.Tag, DataConnection)
+                        dcQuery.ConnectionID = dcConnection.ID
+                        dcQuery.Name = tnQuery.Text
+                        dcReturn.Add(dcQuery)
+                    Next
                 Next
             End If
 
-            ' Twitter connections are saved flat, and any child nodes are not read.
+            ' Twitter connections are saved together with the queries under each connection.
             For Each tnConnection As TreeNode In tnTwitter.Nodes
                 Dim dcConnection As DataConnection = CType(tnConnection.Tag, DataConnection)
                 dcConnection.Name = tnConnection.Text
                 dcReturn.Add(dcConnection)
+                For Each tnQuery As TreeNode In tnConnection.Nodes
+                    Dim dcQuery As DataConnection = CType(tnQuery.Tag, DataConnection)
+                    dcQuery.ConnectionID = dcConnection.ID
+                    dcQuery.Name = tnQuery.Text
+                    dcReturn.Add(dcQuery)
+                Next
             Next
 
             For Each tnConnection As TreeNode In tnJSON.Nodes
@@ -290,7 +307,7 @@ Partial Public Class Connections
                 Next
             End If
 
-            ' OPC is null-checked here, and unlike the other optional categories it also writes
+            ' OPC is null-checked here, and like the RSS category it also writes
             ' the queries under each connection.
             If tnOPC IsNot Nothing Then
                 For Each tnConnection As TreeNode In tnOPC.Nodes
@@ -563,8 +580,8 @@ Partial Public Class Connections
                                     End If
                                 Next
 
-                            ' Text file queries can be placed here, but the getter does not read
-                            ' children of text file connections.
+                            ' Text file queries are placed under their connection node, where the
+                            ' getter reads them back.
                             Case enumConnectionTypes.TextFile
                                 For Each treeConnection As TreeNode In tnTextfile.Nodes
                                     Dim dc As DataConnection
