@@ -61,19 +61,19 @@ Partial Public Class Connections
     ''' </summary>
     Private Function GetODBCDataSources() As List(Of String)
 
+        Dim mr As Microsoft.Win32.RegistryKey = Nothing
         Try
             Dim l As New List(Of String)
 
-            If Not My.Computer.Registry.LocalMachine.OpenSubKey("SOFTWARE\ODBC\ODBC.INI\ODBC Data Sources") Is Nothing Then
-                For Each v In My.Computer.Registry.LocalMachine.OpenSubKey("SOFTWARE\ODBC\ODBC.INI\ODBC Data Sources").GetValueNames
+            mr = My.Computer.Registry.LocalMachine.OpenSubKey("SOFTWARE\ODBC\ODBC.INI\ODBC Data Sources")
+            If Not mr Is Nothing Then
+                For Each v In mr.GetValueNames
                     l.Add(v)
                 Next
             End If
             Return l
         Finally
-            Dim mr As Microsoft.Win32.RegistryKey
-            mr = My.Computer.Registry.CurrentUser
-            mr.Close()
+            If Not mr Is Nothing Then mr.Close()
         End Try
 
 
