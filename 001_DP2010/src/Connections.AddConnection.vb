@@ -104,8 +104,8 @@ Partial Public Class Connections
         ' In this group, a level-2 node is a connection, so step up to its level-1 parent. The new
         ' connection then becomes a sibling rather than a child.
         If tnConnection.Level = 2 Then tnConnection = tnConnection.Parent
-        ' The name is built from the originally selected node's Name, not from tnConnection's.
-        Dim tnNewConnection As New TreeNode(NewConnectionName(tn.Name))
+        ' The name is built from the type code of the originally selected node.
+        Dim tnNewConnection As New TreeNode(NewConnectionName(strDataProviderNode))
         'offline only support for now..
         Dim cdcConnection As New DataServer.DataConnection(Globals.DataPoint.Application.ActivePresentation, NewConnectionNumber, "", enumConnectionLevel.Connection, -1)
         cdcConnection.Type = enumConnectionTypes.MicrosoftAccess
@@ -120,7 +120,7 @@ Partial Public Class Connections
         ' In this group, connections sit at level 1, so a selected connection is replaced by its
         ' level-0 type node.
         If tnConnection.Level = 1 Then tnConnection = tnConnection.Parent
-        Dim tnNewConnection As New TreeNode(NewConnectionName(tn.Name))
+        Dim tnNewConnection As New TreeNode(NewConnectionName(strDataProviderNode))
         'offline only support for now..
         Dim cdcConnection As New DataServer.DataConnection(Globals.DataPoint.Application.ActivePresentation, NewConnectionNumber, "", enumConnectionLevel.Connection, -1)
         cdcConnection.Type = enumConnectionTypes.MicrosoftAccess
