@@ -149,9 +149,9 @@ Partial Public Class DataPointWeather
                     ' Both branches read the same element, so _forc does not change this value.
                     Select Case _forc
                         Case "F"
-                            Return _dailyweather(10)("sunHour").InnerText
+                            Return Double.Parse(_dailyweather(10)("sunHour").InnerText, System.Globalization.CultureInfo.InvariantCulture)
                         Case Else
-                            Return _dailyweather(10)("sunHour").InnerText
+                            Return Double.Parse(_dailyweather(10)("sunHour").InnerText, System.Globalization.CultureInfo.InvariantCulture)
                     End Select
                 Catch ex As Exception
                     LogMessageToFile("Property error D10SunHour: " + ex.Message)
