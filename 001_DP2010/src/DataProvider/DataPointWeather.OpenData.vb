@@ -32,7 +32,10 @@ Namespace DataProvider
                         ' When the end is earlier than the begin, the window crosses midnight and
                         ' the end moves a day on. For example, 1320 to 360 becomes 1320 to 1800,
                         ' so 23:00 (x = 1380) falls inside.
-                        If e < b Then e += 1440
+                        If e < b Then
+                            e += 1440
+                            If x < b Then x += 1440
+                        End If
                         If b <= x And x <= e Then
                             LogMessageToFile("Not refreshing the data because of refresh sleep setting. ")
                             ' Skipping leaves _NeedsRefresh and _LastRefresh untouched.
