@@ -96,7 +96,7 @@ Partial Public Class DataPointWeather
                 Try
                     Select Case _iorm
                         Case "I"
-                            Return CInt(CDbl(_currentcondition("pressure").InnerText) / 0.03)
+                            Return CDbl(_currentcondition("pressure").InnerText) * 0.02953
                         Case Else
                             Return _currentcondition("pressure").InnerText
                     End Select
@@ -285,7 +285,7 @@ Partial Public Class DataPointWeather
                 Try
                     Select Case _iorm
                         Case "I"
-                            Return CInt(CDbl(_nowweather(0)("pressure").InnerText) / 0.03)
+                            Return CDbl(_nowweather(0)("pressure").InnerText) * 0.02953
                         Case Else
                             Return _nowweather(0)("pressure").InnerText
                     End Select
