@@ -532,6 +532,7 @@ Namespace DataProvider
                 ' A new timer is created each time the property is set to True, with an interval
                 ' of 10000 ms from RefreshRate.
                 If _AutoRefresh Then
+                    If Not _tmrRefresh Is Nothing Then _tmrRefresh.Dispose()
                     _tmrRefresh = New Timers.Timer
                     _tmrRefresh.Interval = Me.RefreshRate * 1000
                     _tmrRefresh.Start()
@@ -636,8 +637,8 @@ Namespace DataProvider
                     Else
                         LogMessageToFile("Using specific proxy settings ")
                         ' CInt runs before wc.Proxy is assigned, so a non-numeric or empty port
-                        ' throws. The empty Catch below then lets the download go ahead with the
-                        ' WebClient's own default proxy.
+                        ' throws. The Catch below passes that error on, so the download does not
+                        ' go ahead without the configured proxy.
                         wc.Proxy = New WebProxy(Me.ProxyServer, CInt(Me.ProxyPort))
                         wc.Proxy.Credentials = New NetworkCredential(Me.ProxyUsername, Me.ProxyPassword)
                         Dim wpnlc As New NetworkCredential(Me.ProxyUsername, Me.ProxyPassword)
@@ -645,7 +646,7 @@ Namespace DataProvider
 
                     End If
                 Catch
-
+                    If Me.UseProxy Then Throw
                 End Try
 
                 ' _WeatherLocation is used as the complete address to download. A failed request
@@ -729,10 +730,8 @@ Namespace DataProvider
         ''' once RefreshRate seconds have passed since the last refresh.
         ''' </summary>
         Public Sub Refresh(Forced As Boolean)
-            ' The flag is cleared first, so after this line it reflects only this call's decision.
-            ' A change flagged earlier by a property setter is dropped unless the call is forced
-            ' or the interval has passed.
-            _NeedsRefresh = False
+            ' The flag is not cleared here, so a change flagged earlier by a property setter still
+            ' causes a reload even when the call is not forced and the interval has not passed.
             If Forced Then
                 _NeedsRefresh = True
             ElseIf _ContinuousRefresh Then
