@@ -652,7 +652,12 @@ Public Class DynamicLikes
         Set(ByVal Value As Boolean)
             _AutoRefresh = Value
             If _AutoRefresh Then
+                If _tmrRefresh IsNot Nothing Then
+                    _tmrRefresh.Stop()
+                    _tmrRefresh.Dispose()
+                End If
                 _tmrRefresh = New System.Timers.Timer()
+                _tmrRefresh.AutoReset = False
                 ' The rate is in seconds, so 60 gives 60000 ms. The interval is taken when auto
                 ' refresh is switched on, so a later RefreshRate change does not affect a running
                 ' timer.
@@ -795,6 +800,9 @@ Public Class DynamicLikes
                         ' End 300 (05:00), End becomes 1740. A time of 23:30 (1410) then falls
                         ' inside.
                         iEndTime = iEndTime + 1440 ' add 1440 minutes
+                        If iTimeValue < iStartTime Then
+                            iTimeValue = iTimeValue + 1440
+                        End If
                     End If
 
                     ' Both bounds are inclusive. Returning here leaves _NeedsRefresh and
