@@ -800,7 +800,10 @@ Public Class DynamicNews
                     Dim Not2 As Double = DoNotRefreshBetweenEnd
                     ' An end before the begin is moved to the next day by adding 1440 minutes. For
                     ' example, 1320 to 360 becomes 1320 to 1800.
-                    If Not2 < Not1 Then Not2 += 1440
+                    If Not2 < Not1 Then
+                        Not2 += 1440
+                        If Now < Not1 Then Now += 1440
+                    End If
                     If Not1 <= Now And Now <= Not2 Then
                         LogMessageToFile("Not refreshing the data because of refresh sleep setting. ")
                         Exit Sub
@@ -845,7 +848,7 @@ Public Class DynamicNews
             ' Is this an Atom Feed?
             If Not dt Is Nothing AndAlso (dt.Rows.Count = 0 Or dt.Columns.Count = 0) Then
                 dt = _GetAtom(URL, Me.UseArticlesWithPicturesOnly, Me.RemoveUnexistingImages)
-                Return dt
+                Return PostProcessing(dt)
             End If
             Return PostProcessing(dt)
         Catch ex As Exception
@@ -1340,6 +1343,7 @@ Public Class DynamicNews
                     'create the web response from the web request 
                     Dim response As System.Net.HttpWebResponse
                     response = wrmovie.GetResponse
+                    Using response
 
                     'check to see if it responded 
                     If wrmovie.HaveResponse Then
@@ -1348,6 +1352,7 @@ Public Class DynamicNews
                             ' The response is decoded as an image, so data that is not an image
                             ' throws, and the URL is then returned unchanged.
                             Dim sourceImage As Drawing.Image = Drawing.Image.FromStream(response.GetResponseStream)
+                            Using sourceImage
                             If IO.File.Exists(tempFilename) Then
                                 Try
                                     LogMessageToFile("Temp file exists. Deleting " & tempFilename)
@@ -1358,6 +1363,7 @@ Public Class DynamicNews
                             End If
 
                             sourceImage.Save(tempFilename)
+                            End Using
                             sourceImage = Nothing
 
                             response = Nothing
@@ -1367,6 +1373,7 @@ Public Class DynamicNews
                     End If
                     response = Nothing
                     wrmovie = Nothing
+                    End Using
                 End If
             End If
             Return ""
