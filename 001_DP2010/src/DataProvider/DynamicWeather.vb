@@ -38,6 +38,7 @@ Namespace DataProvider
         Private _NeedsRefresh As Boolean = False
         Private _LastRefresh As Date = #1/1/2000#
         Private _NewData As Boolean = False
+        Private ReadOnly _OpenDataLock As New Object
 
         Private _ID As Double
         Private _Name As String
@@ -579,6 +580,10 @@ Namespace DataProvider
             Set(ByVal New_AutoRefresh As Boolean)
                 _AutoRefresh = New_AutoRefresh
                 If _AutoRefresh Then
+                    If (_tmrRefresh IsNot Nothing) Then
+                        _tmrRefresh.Stop()
+                        _tmrRefresh.Dispose()
+                    End If
                     _tmrRefresh = New System.Timers.Timer
                     ' Interval is in milliseconds, so the default rate of 60 seconds gives 60000.
                     ' System.Timers.Timer rejects an interval of zero or less, so a RefreshRate of
@@ -662,9 +667,9 @@ Namespace DataProvider
                 System.Net.ServicePointManager.Expect100Continue = True
                 System.Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
 
-                ' Any error while setting up the proxy, such as a ProxyPort that is not a number,
-                ' is ignored. The download then goes ahead with whatever proxy was already set on
-                ' the client.
+                ' Any error while setting up the default proxy is ignored. An error with the
+                ' specific proxy settings, such as a ProxyPort that is not a number, ends the
+                ' download.
                 Try
                     If UseProxy = False Then
                         Modules.modFunctions.LogMessageToFile("Using default proxy settings ")
@@ -678,7 +683,7 @@ Namespace DataProvider
                         Dim myProxyCredential As New NetworkCredential(ProxyUsername, ProxyPassword)
                         wclient.Proxy.Credentials = myProxyCredential
                     End If
-                Catch
+                Catch When Not UseProxy
                 End Try
                 Dim ms As New MemoryStream(wclient.DownloadData(_WeatherLocation))
                 ds.ReadXml(ms)
@@ -774,6 +779,7 @@ Namespace DataProvider
             ' Up to ccRetries (3) attempts, 25 ms apart; the last failure is rethrown. A
             ' ThreadAbortException ends the attempt with no retry, and the runtime raises it again
             ' at the end of its empty Catch.
+            SyncLock _OpenDataLock
             For SupportRetries As Integer = 1 To ccRetries
 
                 Try
@@ -787,7 +793,10 @@ Namespace DataProvider
                         ' An end before the begin is moved into the next day by adding 1440
                         ' minutes. Begin 22:00 = 1320 and end 06:00 = 360 give an end of 1800, so
                         ' 23:00 = 1380 falls inside.
-                        If EndPeriod < BeginPeriod Then EndPeriod += 1440
+                        If EndPeriod < BeginPeriod Then
+                            EndPeriod += 1440
+                            If Minute < BeginPeriod Then Minute += 1440
+                        End If
                         If BeginPeriod <= Minute And Minute <= EndPeriod Then
                             LogMessageToFile("Not refreshing the data because of refresh sleep setting. ")
                             ' Leaving here skips the _LastRefresh update below, so the next
@@ -829,6 +838,7 @@ Namespace DataProvider
 
                 Exit For
             Next
+            End SyncLock
         End Sub
 
         Private Function OpenDataWork(location As String, CorF As String) As DataTable
@@ -953,7 +963,7 @@ Namespace DataProvider
                     System.Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
 
                     Dim url As String
-                    url = "https://query.yahooapis.com/v1/public/yql?q=select * from geo.places(1) where text=""" & loc & """&env=store%3A%2F%2Fdatatables.org%2Falltableswithkeys"
+                    url = "https://query.yahooapis.com/v1/public/yql?q=select * from geo.places(1) where text=""" & Uri.EscapeDataString(loc) & """&env=store%3A%2F%2Fdatatables.org%2Falltableswithkeys"
                     Dim ms As New MemoryStream(wclient.DownloadData(url))
                     ds.ReadXml(ms)
                     colYahooGeoInfo.Add(loc, ds)
@@ -1004,7 +1014,7 @@ Namespace DataProvider
                             System.Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
 
                             Dim url As String
-                            url = "https://query.yahooapis.com/v1/public/yql?q=SELECT%20*%20%20FROM%20geo.places%20WHERE%20text%3D%22(" & coord.Latitude & "%2C" & coord.Longitude & ")%22&format=xml&env=store%3A%2F%2Fdatatables.org%2Falltableswithkeys"
+                            url = "https://query.yahooapis.com/v1/public/yql?q=SELECT%20*%20%20FROM%20geo.places%20WHERE%20text%3D%22(" & coord.Latitude.ToString(CultureInfo.InvariantCulture) & "%2C" & coord.Longitude.ToString(CultureInfo.InvariantCulture) & ")%22&format=xml&env=store%3A%2F%2Fdatatables.org%2Falltableswithkeys"
                             Dim ms As New MemoryStream(client.DownloadData(url))
                             Dim ds2 As New DataSet
                             ds2.ReadXml(ms)
@@ -1060,10 +1070,12 @@ Namespace DataProvider
 
                     Dim yahooHandler = New System.Net.Http.HttpClientHandler()
                     Dim oauthHandler = New OAuthMessageHandler(yahooHandler)
-                    Dim httpClient = New System.Net.Http.HttpClient(oauthHandler) With {.Timeout = New TimeSpan(0, 0, 60), .BaseAddress = New Uri("https://query.yahooapis.com/")}
+                    Dim ba As Byte()
+                    Using httpClient As New System.Net.Http.HttpClient(oauthHandler) With {.Timeout = New TimeSpan(0, 0, 60), .BaseAddress = New Uri("https://query.yahooapis.com/")}
 
-                    Dim json = httpClient.GetAsync(req).Result.Content.ReadAsStringAsync().Result
-                    Dim ba = httpClient.GetByteArrayAsync(req).Result
+                        Dim json = httpClient.GetAsync(req).Result.Content.ReadAsStringAsync().Result
+                        ba = httpClient.GetByteArrayAsync(req).Result
+                    End Using
 
                     Dim ms As IO.Stream = New MemoryStream(ba)
                     retds.ReadXml(ms)
@@ -1108,7 +1120,7 @@ Namespace DataProvider
 
                 ' The appended file time changes on every call, so no two request URLs are
                 ' identical.
-                Dim req2 As String = req & "?" & Now.AddSeconds(1).ToFileTimeUtc.ToString
+                Dim req2 As String = req & "&" & Now.AddSeconds(1).ToFileTimeUtc.ToString
 
                 r2 = WeatherCall(req2)
 
