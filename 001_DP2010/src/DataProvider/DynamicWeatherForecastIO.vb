@@ -647,7 +647,7 @@ Public Class DynamicWeatherForecastIO
         Set(ByVal value As Boolean)
             _AutoRefresh = value
             If _AutoRefresh Then
-                _tmrRefresh = New System.Timers.Timer
+                If _tmrRefresh Is Nothing Then _tmrRefresh = New System.Timers.Timer
                 ' RefreshRate is in seconds and Interval in milliseconds, so 60 gives 60000.
                 ' Interval must be above 0, so a RefreshRate of 0 throws here. The interval is
                 ' taken when AutoRefresh is turned on, and later RefreshRate changes do not reach
@@ -1302,7 +1302,7 @@ Public Class DynamicWeatherForecastIO
             Get
                 Dim id As Integer = DailyDataTableID()
                 If id <> -1 AndAlso h <= _ds.Tables(id).Rows.Count - 1 Then
-                    Return Me.UnixToWindowsTime(_ds.Tables(id).Rows(h)("TemperatureMinTime"))
+                    Return Me.UnixToWindowsTime(_ds.Tables(id).Rows(h)("TemperatureMinTime")).AddHours(Offset)
                 End If
             End Get
         End Property
@@ -1320,7 +1320,7 @@ Public Class DynamicWeatherForecastIO
             Get
                 Dim id As Integer = DailyDataTableID()
                 If id <> -1 AndAlso h <= _ds.Tables(id).Rows.Count - 1 Then
-                    Return Me.UnixToWindowsTime(_ds.Tables(id).Rows(h)("TemperatureMaxTime"))
+                    Return Me.UnixToWindowsTime(_ds.Tables(id).Rows(h)("TemperatureMaxTime")).AddHours(Offset)
                 End If
             End Get
         End Property
@@ -1338,7 +1338,7 @@ Public Class DynamicWeatherForecastIO
             Get
                 Dim id As Integer = DailyDataTableID()
                 If id <> -1 AndAlso h <= _ds.Tables(id).Rows.Count - 1 Then
-                    Return Me.UnixToWindowsTime(_ds.Tables(id).Rows(h)("ApparentTemperatureMinTime"))
+                    Return Me.UnixToWindowsTime(_ds.Tables(id).Rows(h)("ApparentTemperatureMinTime")).AddHours(Offset)
                 End If
             End Get
         End Property
@@ -1356,7 +1356,7 @@ Public Class DynamicWeatherForecastIO
             Get
                 Dim id As Integer = DailyDataTableID()
                 If id <> -1 AndAlso h <= _ds.Tables(id).Rows.Count - 1 Then
-                    Return Me.UnixToWindowsTime(_ds.Tables(id).Rows(h)("ApparentTemperatureMaxTime"))
+                    Return Me.UnixToWindowsTime(_ds.Tables(id).Rows(h)("ApparentTemperatureMaxTime")).AddHours(Offset)
                 End If
             End Get
         End Property
@@ -1514,6 +1514,7 @@ Public Class DynamicWeatherForecastIO
                         ' Example: a begin of 1320 (22:00) and an end of 300 (05:00) become the
                         ' range 1320 to 1740.
                         endMinutes += 1440  ' Number of minutes in 24 hours.
+                        If currentMinutes < startMinutes Then currentMinutes += 1440
                     End If
 
                     If ((startMinutes <= currentMinutes) And (currentMinutes <= endMinutes)) Then
@@ -1733,6 +1734,7 @@ Public Class DynamicWeatherForecastIO
         ' throws ArgumentException when the text to replace is empty.
         LogMessageToFile("GetForecastIOWeatherInfo: " & If(_APIKey <> "", url.Replace(_APIKey, "***"), url))
 
+        Try
         Dim s As String = wClient.DownloadString(url)
         ' The search expects the compact text ,"daily":{ with no spaces. Replace then renames the
         ' first "data" array after it and every later "data" key too, so the hourly array keeps
@@ -1750,10 +1752,12 @@ Public Class DynamicWeatherForecastIO
         End If
         ds = ConvertJsonStringToDataSet(s)
 
-        ' Dispose failures are ignored because the response has already been read.
+        Finally
+        ' Dispose failures are ignored so they do not mask the outcome of the request.
         Try
             wClient.Dispose()
         Catch ignored As Exception
+        End Try
         End Try
 
         ' Nothing when the JSON produced no tables.
