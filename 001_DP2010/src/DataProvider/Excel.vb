@@ -66,6 +66,7 @@ Public Class Excel
     Private _UseDataCaching As Boolean
     Private _Variables As System.Collections.Specialized.NameValueCollection
     Private WithEvents _tmrRefresh As Timers.Timer
+    Private ReadOnly _SyncRoot As New Object
 
     Public Sub New(ByVal Presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal UseDataCaching As Boolean, ByVal PresentationProperties As System.Collections.Specialized.NameValueCollection, ByVal Tag As String)
 
@@ -276,6 +277,7 @@ Public Class Excel
             _AutoRefresh = Value
 
             If _AutoRefresh Then
+                If _tmrRefresh IsNot Nothing Then _tmrRefresh.Dispose()
                 _tmrRefresh = New Timers.Timer
                 ' RefreshRate is in seconds, so 60 gives 60000 ms. System.Timers.Timer rejects an
                 ' interval of zero or less, so the rate must be positive when AutoRefresh is
@@ -623,10 +625,10 @@ Public Class Excel
 
     Public Function DataObjects() As List(Of String)
 
+        Dim objConn As OleDbConnection = Nothing
         Try
             Dim collection As New List(Of String)
             Dim dt As DataTable = New DataTable
-            Dim objConn As OleDbConnection = Nothing
 
             ' ConnectionString uses Filename as stored. It is not resolved against the
             ' presentation path as it is in OpenData.
@@ -659,6 +661,8 @@ Public Class Excel
             Return collection
         Catch ex As Exception
             Throw New Exception(ex.Message)
+        Finally
+            If objConn IsNot Nothing Then objConn.Close()
         End Try
 
     End Function
@@ -692,6 +696,7 @@ Public Class Excel
 
     Public Function GetData() As DataTable
         'Consumer asks us for the data now.
+        SyncLock _SyncRoot
 
         'Check the cache
         If _Data Is Nothing And _UseDataCaching And _ContinuousRefresh Then
@@ -706,20 +711,22 @@ Public Class Excel
         If _Data Is Nothing Or _NeedsRefresh Then
             OpenData()
             ' This runs after every reload through GetData, even when OpenData found no change, so
-            ' the rows are reshuffled and NewData is raised each time. The timer path calls
-            ' OpenData alone and does neither.
+            ' the rows are reshuffled and NewData is raised each time. The timer path
+            ' shuffles and raises it only when OpenData replaced the table.
             If _Randomize Then
                 RandomizeRows()
             End If
         End If
 
         Return _Data
+        End SyncLock
     End Function
 
     Public Sub Refresh(ByVal Forced As Boolean)
         ' Clearing the flag first drops any pending flag from a property setter. After this, only
         ' Forced or an overdue interval makes GetData reload, though it still loads when nothing
         ' is in memory.
+        SyncLock _SyncRoot
         _NeedsRefresh = False
 
         If Forced Then
@@ -734,6 +741,7 @@ Public Class Excel
         End If
 
         GetData()
+        End SyncLock
     End Sub
 
     Public Sub RandomizeRows()
@@ -771,9 +779,11 @@ Public Class Excel
 
                     ' A window that crosses midnight has End below Begin. Adding a day makes the
                     ' evening side compare correctly: Begin 1320 and End 360 become 1320 to 1800,
-                    ' so 23:00 (1380) is inside. Both ends are inclusive.
+                    ' so 23:00 (1380) is inside, and a time before Begin moves a day on too, so 02:00
+                    ' (1560) is inside. Both ends are inclusive.
                     If timeEndMinutes < timeBeginMinutes Then
                         timeEndMinutes += 1440
+                        If timeNowMinutes < timeBeginMinutes Then timeNowMinutes += 1440
                     End If
 
                     If timeNowMinutes >= timeBeginMinutes And timeNowMinutes <= timeEndMinutes Then
@@ -838,10 +848,10 @@ Public Class Excel
 
     Private Function OpenDataWork(ByVal file As String, ByVal Sheet As String, ByVal Range As String, ByVal FirstRowsFieldNames As Boolean) As System.Data.DataTable
 
+        Dim objConn As OleDbConnection = Nothing
         Try
 
             Dim connString As String
-            Dim objConn As OleDbConnection = Nothing
             Dim objDA As OleDbDataAdapter
             Dim ds As New DataSet
 
@@ -964,17 +974,23 @@ NoFile:
         Catch ex As Exception
             ' Callers receive a plain Exception that carries only the message text.
             Throw New Exception(ex.Message)
+        Finally
+            If objConn IsNot Nothing Then objConn.Close()
         End Try
     End Function
 
     ''' <summary>
-    ''' Elapsed runs on a thread-pool thread, so this OpenData can run alongside a GetData or
+    ''' Elapsed runs on a thread-pool thread; the lock makes this OpenData wait for a GetData or
     ''' Refresh call on another thread.
     ''' </summary>
     Private Sub _tmrRefresh_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles _tmrRefresh.Elapsed
         Try
 
-            OpenData()
+            SyncLock _SyncRoot
+                Dim tmpPrevious As DataTable = _Data
+                OpenData()
+                If _Randomize AndAlso _Data IsNot tmpPrevious Then RandomizeRows()
+            End SyncLock
 
         Catch ex As Exception
             Throw New Exception(ex.Message)
