@@ -100,6 +100,7 @@ Public Class GoogleCalendar
     ''' WithEvents lets the Handles clause follow whichever timer instance is assigned.
     ''' </summary>
     Private WithEvents _tmrRefresh As Timers.Timer
+    Private ReadOnly _SyncRoot As New Object
 
     Public Property Variables() As System.Collections.Specialized.NameValueCollection
         Get
@@ -292,6 +293,7 @@ Public Class GoogleCalendar
 
             _AutoRefresh = value
             If _AutoRefresh Then
+                If _tmrRefresh IsNot Nothing Then _tmrRefresh.Dispose()
                 _tmrRefresh = New Timers.Timer
                 ' RefreshRate is in seconds, so 60 becomes 60000 ms. The interval is set only
                 ' here, so a later RefreshRate change does not reach a running timer.
@@ -647,6 +649,7 @@ Public Class GoogleCalendar
 
     'Used by a presentation to retreive the data from the data source (Triggered automaticly by a timer or manualy)
     Public Function GetData() As DataTable
+        SyncLock _SyncRoot
 
         ' The cache is read only while no data is held, and only when caching and continuous
         ' refresh are both on. A cache hit clears _NeedsRefresh, so no fetch follows.
@@ -668,6 +671,7 @@ Public Class GoogleCalendar
 
         Return _Data
 
+        End SyncLock
     End Function
 
     Public Sub Refresh(ByVal Forced As Boolean)
@@ -720,7 +724,10 @@ Public Class GoogleCalendar
                     Dim iDoNotRefreshBetweenEnd As Double = _DoNotRefreshBetweenEnd
                     ' A window that crosses midnight is unrolled. A begin of 1320 (22:00) and an
                     ' end of 360 (06:00) become 1320 to 1800, so 23:00 (1380) is skipped.
-                    If iDoNotRefreshBetweenEnd < iDoNotRefreshBetweenBegin Then iDoNotRefreshBetweenEnd += 1440
+                    If iDoNotRefreshBetweenEnd < iDoNotRefreshBetweenBegin Then
+                        iDoNotRefreshBetweenEnd += 1440
+                        If iMinutesNow < iDoNotRefreshBetweenBegin Then iMinutesNow += 1440
+                    End If
                     If iDoNotRefreshBetweenBegin <= iMinutesNow And iMinutesNow <= iDoNotRefreshBetweenEnd Then
                         LogMessageToFile("Not refreshing the data because of refresh sleep setting. ")
                         ' Leaving here keeps _LastRefresh and _NeedsRefresh unchanged, so the next
@@ -795,7 +802,11 @@ Public Class GoogleCalendar
             Dim myAdapter As New CData.GoogleCalendar.GoogleCalendarDataAdapter(myCommand)
 
             Dim myOriginalDataTable As New DataTable
-            myAdapter.Fill(myOriginalDataTable)
+            Try
+                myAdapter.Fill(myOriginalDataTable)
+            Finally
+                myConnection.Dispose()
+            End Try
 
             Dim myDataView As New DataView(myOriginalDataTable)
             ' An event is kept when it overlaps the window, meaning it neither ends before the
@@ -860,9 +871,14 @@ Public Class GoogleCalendar
     ''' </summary>
     Private Sub _tmrRefresh_Elapsed(sender As Object, e As Timers.ElapsedEventArgs) Handles _tmrRefresh.Elapsed
         Try
-            ' Timer refreshes call OpenData directly, so with Randomize on they raise no NewData.
-            OpenData()
+            ' With Randomize on, a timer refresh that replaced the table shuffles it and raises NewData.
+            SyncLock _SyncRoot
+                Dim tmpPrevious As DataTable = _Data
+                OpenData()
+                If _Randomize AndAlso _Data IsNot tmpPrevious Then RandomizeRows()
+            End SyncLock
         Catch ex As Exception
+            LogMessageToFile("Timed refresh failed: " & ex.Message)
             Throw New Exception(ex.Message)
         Finally
             If _tmrRefresh IsNot Nothing Then
