@@ -95,6 +95,7 @@ Public Class MicrosoftSharePoint
     Private _UseDataCaching As Boolean
     Private _Randomize As Boolean
     Private _Variables As Collections.Specialized.NameValueCollection
+    Private ReadOnly _OpenDataLock As New Object
 
     Private WithEvents _tmrRefresh As System.Timers.Timer
 
@@ -242,6 +243,7 @@ Public Class MicrosoftSharePoint
             ' AutoRefresh is set again. For example, 60 becomes 60000 ms; a rate of 0 or less
             ' makes the Interval assignment throw ArgumentException.
             If _AutoRefresh Then
+                If _tmrRefresh IsNot Nothing Then _tmrRefresh.Dispose()
                 _tmrRefresh = New System.Timers.Timer
                 _tmrRefresh.Interval = _RefreshRate * 1000
                 _tmrRefresh.Start()
@@ -581,7 +583,7 @@ Public Class MicrosoftSharePoint
                     ' On-premise, the CData provider exposes the site's lists as the "Lists"
                     ' table.
                     Dim splistsCommand As New SharePointCommand("SELECT * FROM Lists", connection)
-                    splistsCommand.CommandTimeout = QueryTimeOut * 1000
+                    splistsCommand.CommandTimeout = QueryTimeOut
                     Dim oDataReader As SharePointDataReader = splistsCommand.ExecuteReader()
 
                     Do While oDataReader.Read
@@ -643,6 +645,7 @@ Public Class MicrosoftSharePoint
     End Function
     Public Function GetData() As DataTable
         Dim C As Cache
+        SyncLock _OpenDataLock
 
         ' The cache is consulted only when no table is in memory and both caching and continuous
         ' refresh are on. A hit clears _NeedsRefresh, so the first GetData serves cached rows
@@ -665,6 +668,7 @@ Public Class MicrosoftSharePoint
         End If
 
         Return _Data
+        End SyncLock
     End Function
     Public Sub Refresh(ByVal Forced As Boolean)
         ' Any stale mark left by a property setter is dropped here; only Forced or an elapsed
@@ -694,6 +698,7 @@ Public Class MicrosoftSharePoint
         RaiseEvent LogDebug("OpenData " & Me.ConnectionStringForLogging())
 
         Dim RetryCount As Integer
+        SyncLock _OpenDataLock
         For RetryCount = 1 To ccRetries
             Try
                 ' The quiet window applies only when data is already loaded, so the first load
@@ -705,7 +710,8 @@ Public Class MicrosoftSharePoint
                     Dim MinutesBegin As Double = Me.DoNotRefreshBetweenBegin
                     Dim MinutesEnd As Double = Me.DoNotRefreshBetweenEnd
                     ' An end earlier than the begin is moved into the next day so the range stays
-                    ' ascending.
+                    ' ascending, and so is a time before the begin: 02:00 in 22:00-06:00 is inside.
+                    If MinutesEnd < MinutesBegin And MinutesNow < MinutesBegin Then MinutesNow += 1440
                     If MinutesEnd < MinutesBegin Then MinutesEnd += 1440
 
                     If MinutesBegin <= MinutesNow And MinutesNow <= MinutesEnd Then
@@ -756,6 +762,7 @@ Public Class MicrosoftSharePoint
                 End If
             End Try
         Next
+        End SyncLock
     End Sub
     ''' <summary>
     ''' Fetches the list and runs it through the local pipeline. Returns Nothing when server,
@@ -788,7 +795,7 @@ Public Class MicrosoftSharePoint
                     ' The list name is bracketed as an identifier with "]" doubled; for example,
                     ' A]B becomes [A]]B].
                     Dim spCommand As New SharePointCommand("SELECT * FROM [" & List.Replace("]", "]]") & "]", connection)
-                    spCommand.CommandTimeout = QueryTimeOut * 1000
+                    spCommand.CommandTimeout = QueryTimeOut
                     spCommand.CommandType = CommandType.Text
 
                     Dim adapter = New SharePointDataAdapter(spCommand)
@@ -875,6 +882,7 @@ Public Class MicrosoftSharePoint
                             ' Runs before RemoveHTMLTags so the <img> markup is still in the cells
                             ' when the src values are read here.
                             ds = GetImagesLocally(ctx, ds)
+                            ctx.Dispose()
 
                             If _AddRowNumbers Then ds = AddRowNumber(ds)
                             If _RemoveHTML Then ds = RemoveHTMLTags(ds)
@@ -1159,6 +1167,7 @@ Public Class MicrosoftSharePoint
             Return ds
         Catch ex As Exception
             LogMessageToFile("Error GetImagesLocally: " & ex.Message)
+            Return ds
         End Try
     End Function
 
@@ -1218,14 +1227,6 @@ Public Class MicrosoftSharePoint
                     End Try
 
 
-                    If IO.File.Exists(filename) Then
-                        Try
-                            IO.File.Delete(filename)
-                        Catch ex As Exception
-
-                        End Try
-
-                    End If
                     filename = tempdir & "\" & Path.GetFileNameWithoutExtension(filename) & Path.GetExtension(url)
 
                     ' A file left from an earlier pass is deleted and fetched again, so each pass
@@ -1242,16 +1243,15 @@ Public Class MicrosoftSharePoint
                     If Not ListOfPictures.Contains(filename) Then
 
                         ' OpenBinaryDirect expects a server-relative URL.
-                        Dim fi As FileInformation = Microsoft.SharePoint.Client.File.OpenBinaryDirect(cc, url)
-                        Dim s As Stream = fi.Stream
+                        Using fi As FileInformation = Microsoft.SharePoint.Client.File.OpenBinaryDirect(cc, url)
+                            Using s As Stream = fi.Stream
 
-                        Using fs As FileStream = New FileStream(filename, FileMode.Create)
-                            s.CopyTo(fs)
+                                Using fs As FileStream = New FileStream(filename, FileMode.Create)
+                                    s.CopyTo(fs)
+                                End Using
+
+                            End Using
                         End Using
-
-                        s.Dispose()
-                        fi.Dispose()
-                        cc.Dispose()
                         ListOfPictures.Add(filename)
                     Else
                         ' A second request for the same file within one pass reuses the first
@@ -1271,14 +1271,17 @@ Public Class MicrosoftSharePoint
 
     ''' <summary>
     ''' Runs on a thread-pool thread, so NewData raised from here reaches handlers off the UI
-    ''' thread, and Windows Forms handlers must marshal with Invoke. OpenData is called directly,
-    ''' without GetData's randomizing step. An exception rethrown here is swallowed by
-    ''' System.Timers.Timer, so a failed timed load is silent.
+    ''' thread, and Windows Forms handlers must marshal with Invoke. With Randomize on, a table
+    ''' that OpenData replaced is shuffled here and announced by RandomizeRows. An exception
+    ''' rethrown here is swallowed by System.Timers.Timer, so a failed timed load is only logged.
     ''' </summary>
     Private Sub _tmrRefresh_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles _tmrRefresh.Elapsed
         Try
+            Dim tmpPrevious As DataTable = _Data
             OpenData()
+            If _Randomize AndAlso _Data IsNot tmpPrevious Then RandomizeRows()
         Catch ex As Exception
+            LogMessageToFile("Timed refresh failed: " & ex.Message)
             Throw New Exception(ex.Message)
         Finally
             If Not _tmrRefresh Is Nothing Then
