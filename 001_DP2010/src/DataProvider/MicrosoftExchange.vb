@@ -29,6 +29,7 @@ Public Class MicrosoftExchange
     ''' </summary>
     Private _LastRefresh As DateTime = #1/1/2000#
     Private _NewData As Boolean = False
+    Private ReadOnly _SyncRoot As New Object
 
     'DPAPI Presentation Properties
     Private _ID As Double, _Name As String, _Level As enumConnectionLevel, _Type As enumConnectionTypes
@@ -281,6 +282,7 @@ Public Class MicrosoftExchange
         Set(ByVal value As Boolean)
             _AutoRefresh = value
             If _AutoRefresh = True Then
+                If Not _tmrRefresh Is Nothing Then _tmrRefresh.Dispose()
                 _tmrRefresh = New System.Timers.Timer
                 ' Seconds to milliseconds, e.g. RefreshRate 60 gives 60000.
                 _tmrRefresh.Interval = _RefreshRate * 1000
@@ -660,11 +662,12 @@ Public Class MicrosoftExchange
     ''' Lists the server's base tables on a connection opened and closed here.
     ''' </summary>
     Function DataObjects() As List(Of String)
+        Dim ec As ExchangeConnection = Nothing
         Try
             Dim objectList As New List(Of String)
             'Open Connection
             Dim p As New DataSet
-            Dim ec As New ExchangeConnection(ConnectionString())
+            ec = New ExchangeConnection(ConnectionString())
             ec.RuntimeLicense = "YOUR_CDATA_RUNTIME_LICENSE"
             ec.Open()
 
@@ -679,6 +682,8 @@ Public Class MicrosoftExchange
             Return objectList
         Catch ex As Exception
             Throw New Exception(ex.Message)
+        Finally
+            If ec IsNot Nothing Then ec.Close()
         End Try
     End Function
 
@@ -726,6 +731,7 @@ Public Class MicrosoftExchange
     End Function
 
     Public Function GetData() As DataTable
+        SyncLock _SyncRoot
         ' The cache is consulted only when nothing is in memory, caching is on and continuous
         ' refresh is on. A hit clears the refresh flag, so no server query runs on this call.
         If _Data Is Nothing And _UseDataCaching And _ContinuousRefresh = True Then
@@ -748,11 +754,13 @@ Public Class MicrosoftExchange
         End If
 
         Return _Data
+        End SyncLock
     End Function
 
     Public Sub Refresh(ByVal Forced As Boolean)
         ' Any flag left by a property setter is cleared first. Without Forced, the flag comes back
         ' only when RefreshContinuously is on and the interval has passed.
+        SyncLock _SyncRoot
         _NeedsRefresh = False
         If Forced = True Then
             _NeedsRefresh = True
@@ -766,6 +774,7 @@ Public Class MicrosoftExchange
         End If
         ' GetData still loads when nothing is in memory, even if no refresh was flagged.
         GetData()
+        End SyncLock
     End Sub
 
     Sub RandomizeRows()
@@ -785,6 +794,7 @@ Public Class MicrosoftExchange
     ''' </summary>
     Sub OpenData()
         'New Way
+        SyncLock _SyncRoot
 
         RaiseEvent LogDebug("OpenData " & ConnectionStringForLogging())
         ' ccRetries is 1, so this loop makes a single attempt.
@@ -801,9 +811,11 @@ Public Class MicrosoftExchange
                     Dim dtStart As Double = DoNotRefreshBetweenBegin
                     Dim dtEnd As Double = DoNotRefreshBetweenEnd
                     ' An end before the start is moved a day on: Begin 1320 and End 360 give dtEnd
-                    ' 1800, and the test below then holds from 1320 through 1439.
+                    ' 1800, and a time before the start is moved a day on too, so the test below
+                    ' then holds from 1320 through 1439 and from 0 through 360.
                     If dtEnd < dtStart Then
                         dtEnd = dtEnd + 1440 'Add 24 hours
+                        If dtNow < dtStart Then dtNow = dtNow + 1440
                     End If
                     If dtStart <= dtNow And dtNow <= dtEnd Then
                         'Do not refresh
@@ -862,13 +874,15 @@ Public Class MicrosoftExchange
                 End If
             End Try
         Next
+        End SyncLock
     End Sub
 
     Private Function OpenDataWork(Server As String, Username As String, Password As String, sql As String, TableDirect As Boolean) As DataTable
+        Dim ec As ExchangeConnection = Nothing
         Try
             Dim ds As New DataSet
 
-            Dim ec As New ExchangeConnection(ConnectionString())
+            ec = New ExchangeConnection(ConnectionString())
 
             ec.RuntimeLicense = "YOUR_CDATA_RUNTIME_LICENSE"
 
@@ -926,7 +940,7 @@ Public Class MicrosoftExchange
                             ' occurrences carry DBNull there and survive, while the series master
                             ' rows are dropped.
                             For Each dr1 As DataRow In ds.Tables(0).Rows
-                                If IsDBNull(dr1("IsRecurring")) = False Then
+                                If ds.Tables(0).Columns.Contains("IsRecurring") AndAlso IsDBNull(dr1("IsRecurring")) = False Then
                                     If dr1("IsRecurring") = True Then
                                         dr1.Delete()
                                     End If
@@ -1044,6 +1058,8 @@ Public Class MicrosoftExchange
         Catch ex As Exception
             ' Rethrown as a plain Exception that keeps only the message.
             Throw New Exception(ex.Message)
+        Finally
+            If ec IsNot Nothing Then ec.Close()
         End Try
     End Function
 
@@ -1073,8 +1089,11 @@ returnSQL:
     ''' </summary>
     Private Sub _tmrRefresh_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles _tmrRefresh.Elapsed
         Try
+            Dim tmpPrevious As DataTable = _Data
             OpenData()
+            If _Randomize AndAlso _Data IsNot tmpPrevious Then RandomizeRows()
         Catch ex As Exception
+            LogMessageToFile("Timed refresh failed: " & ex.Message)
             Throw New Exception(ex.Message)
         Finally
             ' Restarted only while AutoRefresh is on, so turning it off stops further runs after
@@ -1162,7 +1181,7 @@ returnSQL:
 
                 Dim Multiplier As Integer
                 If IsDBNull(RecurrentAppointments.Rows(0)("Recurrence_Interval")) = True Then
-                    Multiplier = 0
+                    Multiplier = 1
                 Else
                     Multiplier = Convert.ToInt32(RecurrentAppointments.Rows(0)("Recurrence_Interval"))
                 End If
@@ -1178,10 +1197,10 @@ returnSQL:
 
                 Select Case RecurrentAppointments.Rows(0)("Recurrence_Type").ToString.ToLower
                     Case "dailyrecurrence"
-                        ' For example, 5 occurrences every 2 days gives an end 10 days after the
+                        ' For example, 5 occurrences every 2 days gives an end 8 days after the
                         ' recurrence start.
                         If elementsCount > 0 Then EndDate = _
-                            RecurrenceStartDate.AddDays(elementsCount * Multiplier)
+                            RecurrenceStartDate.AddDays((elementsCount - 1) * Multiplier)
 
                         Dim currentDate As DateTime = RecurrenceStartDate
                         While currentDate <= EndDate
@@ -1226,7 +1245,7 @@ returnSQL:
                                 ' - Be the RecurrenceEndDate or before it.  Again, in the RecurrenceEndDate is in the middle of a week.
                                 ' - Not be one of the DeletedOccurrences.
 
-                                Dim CurrentDateTime As DateTime = currentDay + AppointmentStart.TimeOfDay
+                                Dim CurrentDateTime As DateTime = currentDay.Date + AppointmentStart.TimeOfDay
 
                                 If _
                                     DaysOfWeek.Contains(currentDay.DayOfWeek.ToString()) AndAlso _
@@ -1242,7 +1261,7 @@ returnSQL:
                 RecurrentAppointments.Rows(0)("Sensitivity"), RecurrentAppointments.Rows(0)("Body"), RecurrentAppointments.Rows(0)("Categories"),
                 RecurrentAppointments.Rows(0)("Importance"), RecurrentAppointments.Rows(0)("IsDraft"), RecurrentAppointments.Rows(0)("DateTimeCreated"),
                 RecurrentAppointments.Rows(0)("ReminderDueBy"), RecurrentAppointments.Rows(0)("ReminderIsSet"), RecurrentAppointments.Rows(0)("ReminderMinutesBeforeStart"),
-                currentDay + AppointmentStart.TimeOfDay, currentDay + AppointmentEnd.TimeOfDay, RecurrentAppointments.Rows(0)("IsAllDayEvent"), RecurrentAppointments.Rows(0)("LegacyFreeBusyStatus"),
+                currentDay.Date + AppointmentStart.TimeOfDay, currentDay.Date + AppointmentEnd.TimeOfDay, RecurrentAppointments.Rows(0)("IsAllDayEvent"), RecurrentAppointments.Rows(0)("LegacyFreeBusyStatus"),
                 RecurrentAppointments.Rows(0)("Location"), RecurrentAppointments.Rows(0)("IsMeeting"), RecurrentAppointments.Rows(0)("IsCancelled"), RecurrentAppointments.Rows(0)("CalendarItemType"), RecurrentAppointments.Rows(0)("OrganizerName"), RecurrentAppointments.Rows(0)("OrganizerEmailAddress"), RecurrentAppointments.Rows(0)("Duration"))
                                     End If
 
@@ -1258,7 +1277,7 @@ returnSQL:
                         Dim DayOfMonth As Integer = Convert.ToInt32(RecurrentAppointments.Rows(0)("Recurrence_DayOfMonth"))
 
                         If elementsCount > 0 Then EndDate = _
-                            RecurrenceStartDate.AddMonths(elementsCount * Multiplier)
+                            RecurrenceStartDate.AddMonths((elementsCount - 1) * Multiplier)
 
                         ' Months are walked from the first of the start month in steps of
                         ' Multiplier months.
@@ -1291,7 +1310,7 @@ returnSQL:
                             DayOfWeekIndex = 1
                         End If
 
-                        If elementsCount > 0 Then EndDate = RecurrenceStartDate.AddMonths(elementsCount * Multiplier)
+                        If elementsCount > 0 Then EndDate = RecurrenceStartDate.AddMonths((elementsCount - 1) * Multiplier)
 
                         Dim CurrentMonth As DateTime = getFirstMonthDate(RecurrenceStartDate)
                         Dim DateTime5 As DateTime
@@ -1424,7 +1443,7 @@ upOccurrence.Rows(0)("Location"), upOccurrence.Rows(0)("IsMeeting"), upOccurrenc
             Dim appointmentStartTime As DateTime
             Dim appointmentEndTime As DateTime
 
-            Dim info As New Globalization.CultureInfo("us-US", False)
+            Dim info As New Globalization.CultureInfo("en-US", False)
 
             Dim _DayOfWeek As DayOfWeek
             Dim dayOfWeekIndex As Integer
@@ -1438,9 +1457,9 @@ upOccurrence.Rows(0)("Location"), upOccurrence.Rows(0)("IsMeeting"), upOccurrenc
             Dim occ_Month_Number As Integer = DateTime.ParseExact(rcalendar.Rows(0)("Recurrence_Month").ToString(), "MMMM", info).Month
 
 
-            ' A count becomes that many years after the start, e.g. 3 gives an end three years on.
+            ' A count becomes one year fewer than that many years after the start, e.g. 3 gives an end two years on.
             If occurrenceNumber > 0 Then endDate =
-                startDate.AddYears(occurrenceNumber)
+                startDate.AddYears(occurrenceNumber - 1)
             ' Iterating month by month, from RecurrenceStartDate to the RecurrenceEndDate
             Dim currentDay As DateTime = getFirstMonthDate(startDate)
             ' One candidate per year, walked from the first of the start month.
@@ -1473,7 +1492,7 @@ upOccurrence.Rows(0)("Location"), upOccurrence.Rows(0)("IsMeeting"), upOccurrenc
         Try
             Dim appointmentStartTime As DateTime
             Dim appointmentEndTime As DateTime
-            Dim info As New Globalization.CultureInfo("us-US", False)
+            Dim info As New Globalization.CultureInfo("en-US", False)
 
             Dim InOccurrenceMonthOfYear As String
             Dim InOccurrenceDate As Integer
@@ -1484,7 +1503,7 @@ upOccurrence.Rows(0)("Location"), upOccurrence.Rows(0)("IsMeeting"), upOccurrenc
             If IsDBNull(rcalendar.Rows(0)("Recurrence_DayOfMonth")) = False Then InOccurrenceDate = Convert.ToInt32(rcalendar.Rows(0)("Recurrence_DayOfMonth"))
 
             If occurrenceNumber > 0 Then endDate =
-                startDate.AddYears(occurrenceNumber)
+                startDate.AddYears(occurrenceNumber - 1)
 
             ' Iterating month by month, from RecurrenceStartDate to the RecurrenceEndDate
             Dim currentDay As DateTime = getFirstMonthDate(startDate)
@@ -1493,6 +1512,8 @@ upOccurrence.Rows(0)("Location"), upOccurrence.Rows(0)("IsMeeting"), upOccurrenc
                 Try
                     appointmentStartTime = New DateTime(currentDay.Year, currentDay.Month, InOccurrenceDate) + appointmentStartTime.TimeOfDay
                 Catch
+                    currentDay = currentDay.AddYears(1)
+                    Continue While
                 End Try
                 Try
                     appointmentEndTime = New DateTime(currentDay.Year, currentDay.Month, InOccurrenceDate) + appointmentEndTime.TimeOfDay
@@ -1579,7 +1600,7 @@ rcalendar.Rows(0)("LegacyFreeBusyStatus"), rcalendar.Rows(0)("Location"), rcalen
         ' weekday, in the previous month; in that case the count moves on one week. For example, a
         ' month starting on Wednesday with Day Monday gives the Monday two days before the 1st, so
         ' the first Monday is seven days after that.
-        If TempDate.Month < CurDate.Month Then Occurrence += 1
+        If TempDate < StartDate Then Occurrence += 1
         ' For Occurrence 5 the result can fall in the next month; callers check for that.
         Return TempDate.AddDays(7 * (Occurrence - 1))
     End Function
