@@ -92,6 +92,7 @@ Public Class MicrosoftOutlook
 
     ' For auto refresh
     WithEvents _tmrRefresh As System.Timers.Timer
+    Private ReadOnly _DataLock As New Object
 
 
     Public Sub New()
@@ -397,6 +398,10 @@ Public Class MicrosoftOutlook
             _AutoRefresh = value
 
             If _AutoRefresh Then
+                If _tmrRefresh IsNot Nothing Then
+                    _tmrRefresh.Stop()
+                    _tmrRefresh.Dispose()
+                End If
                 _tmrRefresh = New System.Timers.Timer
                 ' The interval is in milliseconds, so RefreshRate 60 gives 60000. A later
                 ' RefreshRate change does not reach a running timer; setting AutoRefresh to True
@@ -793,6 +798,7 @@ Public Class MicrosoftOutlook
             conn.RuntimeLicense = "YOUR_RUNTIME_LICENSE"
 
             ' Open the connection            
+            Try
             conn.Open()
 
             ' Only schema rows of type "BASE TABLE" are listed, and duplicate names are dropped in
@@ -807,6 +813,9 @@ Public Class MicrosoftOutlook
 
             conn.Close()
             Return names
+            Finally
+                conn.Close()
+            End Try
 
         Catch ex As Exception
             ' Only the message is kept, so callers get a plain Exception whatever the original
@@ -886,6 +895,7 @@ Public Class MicrosoftOutlook
     ''''''''''''''''''''''''''''''''''''''''''''''''
     Public Function GetData() As DataTable
 
+        SyncLock _DataLock
         ' First check if data caching os used and the datatable is still empty
         If _Data Is Nothing And _UseDataCaching = True And _ContinuousRefresh = True Then
 
@@ -917,6 +927,7 @@ Public Class MicrosoftOutlook
         End If
 
         Return _Data
+        End SyncLock
 
     End Function
 
@@ -994,7 +1005,10 @@ Public Class MicrosoftOutlook
                     Dim tmpMin As Double = DoNotRefreshBetweenBegin
                     Dim tmpMax As Double = DoNotRefreshBetweenEnd
                     ' Take into account the possibility of the max time being on the next day ("vannacht")
-                    If tmpMax < tmpMin Then tmpMax += 1440
+                    If tmpMax < tmpMin Then
+                        tmpMax += 1440
+                        If tmpCurMin < tmpMin Then tmpCurMin += 1440
+                    End If
 
                     ' When skipped, _NeedsRefresh and _LastRefresh stay as they are and no NewData
                     ' is raised. The window applies only once data exists, so the first load
@@ -1549,8 +1563,13 @@ Public Class MicrosoftOutlook
         ' Runs on a thread-pool thread, so OpenData and its NewData and log events run off the
         ' thread that set AutoRefresh.
         Try
-            OpenData()
+            SyncLock _DataLock
+                Dim tmpPrevious As DataTable = _Data
+                OpenData()
+                If _Randomize AndAlso _Data IsNot tmpPrevious Then RandomizeRows()
+            End SyncLock
         Catch ex As Exception
+            LogMessageToFile("Timed refresh failed: " & ex.Message)
             ' System.Timers.Timer suppresses exceptions thrown from Elapsed, so this rethrow
             ' reaches no caller. The Finally block still runs and restarts the timer while
             ' AutoRefresh is on.
