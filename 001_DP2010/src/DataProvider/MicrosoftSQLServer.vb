@@ -281,6 +281,7 @@ Public Class MicrosoftSQLServer
             _AutoRefresh = Value
             ' Start of stop the autorefresh
             If _AutoRefresh Then
+                If Not _tmrRefresh Is Nothing Then _tmrRefresh.Dispose()
                 _tmrRefresh = New System.Timers.Timer
                 ' RefreshRate is in seconds, so 60 becomes 60000 ms.
                 _tmrRefresh.Interval = _RefreshRate * 1000
@@ -651,18 +652,22 @@ Public Class MicrosoftSQLServer
             Dim setData As New DataSet
             Dim sqlConnection As SqlClient.SqlConnection = Nothing
             sqlConnection = New SqlClient.SqlConnection(ConnectionString)
-            sqlConnection.Open()
+            Try
+                sqlConnection.Open()
 
-            Dim sqlCommand As New SqlClient.SqlCommand
-            sqlCommand.Connection = sqlConnection
-            sqlCommand.CommandType = System.Data.CommandType.Text
-            ' INFORMATION_SCHEMA.TABLES lists both tables and views. Only the bare name is kept,
-            ' without schema, and table-direct mode later puts it after SELECT * FROM.
-            sqlCommand.CommandText = "SELECT * FROM INFORMATION_SCHEMA.TABLES"
+                Dim sqlCommand As New SqlClient.SqlCommand
+                sqlCommand.Connection = sqlConnection
+                sqlCommand.CommandType = System.Data.CommandType.Text
+                ' INFORMATION_SCHEMA.TABLES lists both tables and views. Only the bare name is kept,
+                ' without schema, and table-direct mode later puts it after SELECT * FROM.
+                sqlCommand.CommandText = "SELECT * FROM INFORMATION_SCHEMA.TABLES"
 
-            Dim sqlAdapter As New SqlClient.SqlDataAdapter(sqlCommand)
-            sqlAdapter.Fill(setData)
-            sqlConnection.Close()
+                Dim sqlAdapter As New SqlClient.SqlDataAdapter(sqlCommand)
+                sqlAdapter.Fill(setData)
+                sqlConnection.Close()
+            Finally
+                sqlConnection.Dispose()
+            End Try
 
             If setData.Tables.Count > 0 Then
                 For Each rowData As DataRow In setData.Tables(0).Rows
@@ -781,7 +786,8 @@ Public Class MicrosoftSQLServer
                     Dim iBetweenEndInMinutes As Double = DoNotRefreshBetweenEnd
                     ' Times are minutes since local midnight. When the window crosses midnight,
                     ' 1440 is added to the end: begin 1320 and end 360 give a range of 1320 to
-                    ' 1800.
+                    ' 1800, and a time before the begin, such as 120, is moved to 1560.
+                    If iBetweenEndInMinutes < iBetweenStartInMinutes And iNowInMinutes < iBetweenStartInMinutes Then iNowInMinutes = iNowInMinutes + 1440
                     If iBetweenEndInMinutes < iBetweenStartInMinutes Then iBetweenEndInMinutes = iBetweenEndInMinutes + 1440
 
                     If iBetweenStartInMinutes <= iNowInMinutes And iNowInMinutes <= iBetweenEndInMinutes Then
@@ -839,26 +845,30 @@ Public Class MicrosoftSQLServer
             If Not connectionstring Is Nothing Then
                 If Not sql Is Nothing Then
                     sqlConnection = New SqlClient.SqlConnection(connectionstring)
-                    sqlConnection.Open()
+                    Try
+                        sqlConnection.Open()
 
-                    Dim sqlCommand As New SqlClient.SqlCommand
-                    sqlCommand.Connection = sqlConnection
-                    ' Uses the property, so a stored 0 becomes 30 seconds.
-                    sqlCommand.CommandTimeout = QueryTimeOut
-                    If Not TableDirect Then
-                        sqlCommand.CommandType = System.Data.CommandType.Text
-                        ' Free SQL first has presentation variables substituted by
-                        ' SQLUseVariables.
-                        sqlCommand.CommandText = modFunctions.SQLUseVariables(_PresentationFilename, sql, _Variables, -1)
-                    Else
-                        sqlCommand.CommandType = System.Data.CommandType.Text
-                        ' In table-direct mode the SQL field holds a table or view name, such as
-                        ' one returned by DataObjects, and no variable substitution is done.
-                        sqlCommand.CommandText = "SELECT * FROM " & sql
-                    End If
-                    Dim sqlAdapter As New SqlClient.SqlDataAdapter(sqlCommand)
-                    sqlAdapter.Fill(setData)
-                    sqlConnection.Close()
+                        Dim sqlCommand As New SqlClient.SqlCommand
+                        sqlCommand.Connection = sqlConnection
+                        ' Uses the property, so a stored 0 becomes 30 seconds.
+                        sqlCommand.CommandTimeout = QueryTimeOut
+                        If Not TableDirect Then
+                            sqlCommand.CommandType = System.Data.CommandType.Text
+                            ' Free SQL first has presentation variables substituted by
+                            ' SQLUseVariables.
+                            sqlCommand.CommandText = modFunctions.SQLUseVariables(_PresentationFilename, sql, _Variables, -1)
+                        Else
+                            sqlCommand.CommandType = System.Data.CommandType.Text
+                            ' In table-direct mode the SQL field holds a table or view name, such as
+                            ' one returned by DataObjects, and no variable substitution is done.
+                            sqlCommand.CommandText = "SELECT * FROM " & sql
+                        End If
+                        Dim sqlAdapter As New SqlClient.SqlDataAdapter(sqlCommand)
+                        sqlAdapter.Fill(setData)
+                        sqlConnection.Close()
+                    Finally
+                        sqlConnection.Dispose()
+                    End Try
 
                     If setData.Tables.Count > 0 Then
                         setData = modFunctions.TextReplacements(setData)
