@@ -89,12 +89,13 @@ Public Class MicrosoftYammer
     Private _Variables As System.Collections.Specialized.NameValueCollection
 
     Private WithEvents _tmrRefresh As System.Timers.Timer
+    Private ReadOnly _SyncRoot As New Object
     ''' <summary>
-    ''' Shared by every instance and timer thread; each request overwrites these fields, and
-    ''' CookiesSettings reads the response from here.
+    ''' Kept per thread; each request on a thread overwrites these fields, and
+    ''' CookiesSettings reads that thread's response from here.
     ''' </summary>
-    Private Shared objHttpWebResponse As HttpWebResponse
-    Private Shared objHttpWebRequest As HttpWebRequest
+    <ThreadStatic> Private Shared objHttpWebResponse As HttpWebResponse
+    <ThreadStatic> Private Shared objHttpWebRequest As HttpWebRequest
     Private Shared str_Cookie_Session As String = String.Empty
     Private Shared yammer_Track_Cookie As String = String.Empty
     ''' <summary>
@@ -291,10 +292,9 @@ Public Class MicrosoftYammer
     Public Function TestConnection() As Boolean
 
         Try
-            ' True only means GetGroups returned without throwing; an empty or partial group list
+            ' True only means the groups request returned a response; an empty group list
             ' still counts as success.
-            GetGroups(Me.AccessToken)
-            Return True
+            Return Make_Get_Request("https://www.yammer.com/api/v1/groups.json", Me.AccessToken) <> String.Empty
         Catch ex As Exception
             Return False
         End Try
@@ -361,7 +361,7 @@ Public Class MicrosoftYammer
                 Next
             Next
         Catch ex As Exception
-            ' Unlike the other fetchers, errors propagate from here, so a failure in any group
+            ' As in GetGroupMessages, errors propagate from here, so a failure in any group
             ' returns no table and reaches the retry in OpenData.
             Throw ex
         End Try
@@ -474,7 +474,7 @@ Public Class MicrosoftYammer
 
     ''' <summary>
     ''' Same row logic as GetAllGroupsMessages for one group, without the group columns. Errors are
-    ''' written to the console and whatever rows were added are returned.
+    ''' written to the console and rethrown.
     ''' </summary>
     Private Shared Function GetGroupMessages(accessToken As String, GroupID As String) As DataTable
         Dim data As New DataTable()
@@ -520,6 +520,7 @@ Public Class MicrosoftYammer
             Next
         Catch ex As Exception
             Console.WriteLine("Error:" & ex.Message)
+            Throw
         End Try
 
         Return data
@@ -575,8 +576,8 @@ Public Class MicrosoftYammer
 
     Private Shared Sub CookiesSettings()
         Try
-            ' Reads the Set-Cookie header of whichever request finished last, since
-            ' objHttpWebResponse is Shared. If no response exists yet, the NullReferenceException
+            ' Reads the Set-Cookie header of the request that finished last on this thread, since
+            ' objHttpWebResponse is kept per thread. If no response exists yet, the NullReferenceException
             ' is caught and the container is left as it was.
             Dim Cookie_Header As String = objHttpWebResponse.Headers.Item("Set-Cookie")
             If String.IsNullOrEmpty(Cookie_Header) Then
@@ -754,6 +755,7 @@ Public Class MicrosoftYammer
 
             If _AutoRefresh = True Then
 
+                If _tmrRefresh IsNot Nothing Then _tmrRefresh.Dispose()
                 _tmrRefresh = New System.Timers.Timer
                 ' RefreshRate is in seconds, so 60 gives 60000 ms. The interval is read only here;
                 ' changing RefreshRate later does not affect a running timer. System.Timers.Timer
@@ -1168,6 +1170,7 @@ Public Class MicrosoftYammer
     End Function
 
     Public Function GetData() As DataTable
+        SyncLock _SyncRoot
 
         ' The cache is read only when nothing is loaded and both caching and continuous refresh
         ' are on. A cache hit clears _NeedsRefresh, so the next step does not fetch.
@@ -1193,6 +1196,7 @@ Public Class MicrosoftYammer
         End If
 
         Return _Data
+        End SyncLock
     End Function
 
     Public Sub Refresh(ByVal Forced As Boolean)
@@ -1257,7 +1261,10 @@ Public Class MicrosoftYammer
                     ' Begin and End are minutes since local midnight. When End is earlier than
                     ' Begin, End is moved into the next day: Begin 1320 (22:00) and End 360
                     ' (06:00) give a window of 1320 to 1800, which covers 23:00 (1380).
-                    If dbDoNotRefreshTill < dbDoNotRefreshFrom Then dbDoNotRefreshTill += 24 * 60
+                    If dbDoNotRefreshTill < dbDoNotRefreshFrom Then
+                        dbDoNotRefreshTill += 24 * 60
+                        If dbCurrentTime < dbDoNotRefreshFrom Then dbCurrentTime += 24 * 60
+                    End If
 
                     ' Both ends of the window are inclusive.
                     If dbDoNotRefreshFrom <= dbCurrentTime And dbCurrentTime <= dbDoNotRefreshTill Then
@@ -1404,8 +1411,13 @@ Public Class MicrosoftYammer
     Private Sub _tmrRefresh_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles _tmrRefresh.Elapsed
 
         Try
-            OpenData()
+            SyncLock _SyncRoot
+                Dim tmpPrevious As DataTable = _Data
+                OpenData()
+                If _Randomize AndAlso _Data IsNot tmpPrevious Then RandomizeRows()
+            End SyncLock
         Catch ex As Exception
+            LogMessageToFile("Timed refresh failed: " & ex.Message)
             Throw New Exception(ex.Message)
         Finally
             If Not _tmrRefresh Is Nothing Then
