@@ -69,6 +69,7 @@ Public Class MySQL
     Private _Randomize As Boolean
     Private _Variables As Collections.Specialized.NameValueCollection
     Private WithEvents _tmrRefresh As Timers.Timer
+    Private ReadOnly _Lock As New Object
 
     Sub New(Presentation As Microsoft.Office.Interop.PowerPoint.Presentation, UseDataCaching As Boolean, PresentationProperties As Collections.Specialized.NameValueCollection, Tag As String)
         ' The full file name is later passed to the cache and to variable substitution.
@@ -579,6 +580,7 @@ Public Class MySQL
             cn = New CData.MySQL.MySQLConnection(Me.ConnectionString)
             cn.RuntimeLicense = "YOUR_CDATA_RUNTIME_LICENSE"
             cn.Open()
+            Try
             cm = New CData.MySQL.MySQLCommand
             cm.Connection = cn
             cm.CommandType = CommandType.Text
@@ -587,7 +589,9 @@ Public Class MySQL
             cm.Parameters.Add(New CData.MySQL.MySQLParameter("@schema", _Database))
             da = New CData.MySQL.MySQLDataAdapter(cm)
             da.Fill(ds)
-            cn.Close()
+            Finally
+                cn.Close()
+            End Try
 
             'List tables
             If ds.Tables.Count > 0 Then
@@ -627,6 +631,7 @@ Public Class MySQL
     End Function
 
     Public Function GetData() As DataTable
+        SyncLock _Lock
         ' Cache is read only when nothing is in memory, caching is on and the source refreshes
         ' continuously.
         If _Data Is Nothing And _UseDataCaching And _ContinuousRefresh Then
@@ -649,8 +654,10 @@ Public Class MySQL
             End If
         End If
         Return _Data
+        End SyncLock
     End Function
     Public Sub Refresh(Forced As Boolean)
+        SyncLock _Lock
         ' Any pending flag from a property setter is cleared first. An unforced call then reloads
         ' only when the refresh interval has passed, or when GetData holds no data yet.
         _NeedsRefresh = False
@@ -664,6 +671,7 @@ Public Class MySQL
             End If
         End If
         Me.GetData()
+        End SyncLock
     End Sub
     Public Sub RandomizeRows()
         Try
@@ -696,7 +704,10 @@ Public Class MySQL
 
                     ' Example: Begin 1320 and End 360 make Finish 1800, so at 23:00 the Time of
                     ' 1380 falls inside the window and no reload happens.
-                    If Finish < Start Then Finish += 1440 '24 hours
+                    If Finish < Start Then
+                        Finish += 1440 '24 hours
+                        If Time < Start Then Time += 1440
+                    End If
 
                     If Start <= Time And Time <= Finish Then
                         'Do not refresh
@@ -760,6 +771,7 @@ Public Class MySQL
                     cn = New CData.MySQL.MySQLConnection(connectionstring)
                     cn.RuntimeLicense = "YOUR_CDATA_RUNTIME_LICENSE"
                     cn.Open()
+                    Try
                     Dim cmd As New CData.MySQL.MySQLCommand
                     cmd.Connection = cn
                     ' QueryTimeOut turns a stored 0 into 30 seconds.
@@ -777,8 +789,9 @@ Public Class MySQL
 
                     Dim da As New CData.MySQL.MySQLDataAdapter(cmd)
                     da.Fill(ds)
-
-                    cn.Close()
+                    Finally
+                        cn.Close()
+                    End Try
                     If ds.Tables.Count > 0 Then
                         'Now run text replacements if there are any to handle
                         ds = TextReplacements(ds)
@@ -829,12 +842,19 @@ Public Class MySQL
         End Try
     End Function
     ''' <summary>
-    ''' System.Timers.Timer raises this on a thread-pool thread, so it can run while another thread
-    ''' is inside GetData.
+    ''' System.Timers.Timer raises this on a thread-pool thread. It holds _Lock, so another thread
+    ''' calling GetData or Refresh waits until the load is done.
     ''' </summary>
     Private Sub _tmrRefresh_Elapsed(sender As Object, e As ElapsedEventArgs) Handles _tmrRefresh.Elapsed
         Try
-            Me.OpenData()
+            SyncLock _Lock
+                Dim OldData As DataTable = _Data
+                Me.OpenData()
+                ' Only new data is shuffled; RandomizeRows raises NewData for it.
+                If _Randomize = True AndAlso _Data IsNot OldData Then
+                    Me.RandomizeRows()
+                End If
+            End SyncLock
         Catch ex As Exception
             Throw New Exception(ex.Message)
         Finally
