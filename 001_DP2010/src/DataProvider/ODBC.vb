@@ -60,6 +60,7 @@ Public Class ODBC
     Dim _Variables As Collections.Specialized.NameValueCollection
 
     Private WithEvents _tmrRefresh As Timers.Timer
+    Private ReadOnly _SyncRoot As New Object
 
     Public Sub New(ByVal Presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal UseDataCaching As Boolean, ByVal PresentationProperties As Collections.Specialized.NameValueCollection, ByVal Tag As String)
         ' The presentation's full path is used both as the cache key and for SQL variable
@@ -270,6 +271,7 @@ Public Class ODBC
             _AutoRefresh = value
 
             If _AutoRefresh Then
+                If _tmrRefresh IsNot Nothing Then _tmrRefresh.Dispose()
                 ' Each True assignment creates a new timer. Changing RefreshRate later does not
                 ' change the interval of a running timer.
                 _tmrRefresh = New Timers.Timer
@@ -582,10 +584,10 @@ Public Class ODBC
     Public Function ConnectionString() As String
         Dim strAns As String
 
-        ' Quoting the password in double quotes keeps a ";" inside it from ending the Pwd value in
+        ' Wrapping the password in braces keeps a ";" inside it from ending the Pwd value in
         ' the ODBC connection string.
         If Me.Password.Contains(";") Then
-            strAns = "DSN=" & Me.Server & ";Uid=" & Me.Username & ";Pwd=" & Chr(34) & Me.Password & Chr(34) & ";"
+            strAns = "DSN=" & Me.Server & ";Uid=" & Me.Username & ";Pwd={" & Me.Password & "};"
         Else
             strAns = "DSN=" & Me.Server & ";Uid=" & Me.Username & ";Pwd=" & Me.Password & ";"
         End If
@@ -600,10 +602,10 @@ Public Class ODBC
     End Function
 
     Public Function DataObjects() As List(Of String)
+        Dim con As OdbcConnection = Nothing
         Try
             Dim ansAr As New List(Of String)
             Dim dtTables As New DataTable
-            Dim con As OdbcConnection = Nothing
 
             con = New OdbcConnection(Me.ConnectionString)
             con.Open()
@@ -634,6 +636,8 @@ Public Class ODBC
             ' Callers receive only the message. The original exception type and stack trace are
             ' not kept.
             Throw New Exception(ex.Message)
+        Finally
+            If con IsNot Nothing Then con.Close()
         End Try
     End Function
 
@@ -674,6 +678,7 @@ Public Class ODBC
     End Sub
 
     Public Function GetData() As DataTable
+        SyncLock _SyncRoot
 
         ' The cache is read only on first load, and only when caching and continuous refresh are
         ' both on. Cached data clears _NeedsRefresh, so no query runs at start-up.
@@ -698,6 +703,7 @@ Public Class ODBC
         End If
 
         Return _Data
+        End SyncLock
     End Function
 
     Public Sub Refresh(ByVal Forced As Boolean)
@@ -705,6 +711,7 @@ Public Class ODBC
         ' only with continuous refresh and after RefreshRate seconds have passed. For example,
         ' with a rate of 60 and a last refresh at 10:00:00 UTC, a call at 10:00:30 loads nothing
         ' new. GetData still queries if no data is loaded.
+        SyncLock _SyncRoot
         _NeedsRefresh = False
         If Forced Then
             _NeedsRefresh = True
@@ -718,6 +725,7 @@ Public Class ODBC
         End If
 
         GetData()
+        End SyncLock
     End Sub
     Public Function Level1Completed() As Boolean
         ' True only when a DSN name is set. Nothing and an empty string both count as incomplete.
@@ -746,8 +754,11 @@ Public Class ODBC
 
                     ' An End earlier than Begin means the window runs past midnight, so 1440
                     ' minutes are added to End. For example, Begin 1320 and End 360 give End 1800.
-                    ' dtmNow stays in the 0 to 1439 range.
-                    If dtmEnd < dtmBegin Then dtmEnd += 1440
+                    ' A dtmNow before Begin is then shifted by 1440 as well.
+                    If dtmEnd < dtmBegin Then
+                        dtmEnd += 1440
+                        If dtmNow < dtmBegin Then dtmNow += 1440
+                    End If
 
                     If dtmBegin <= dtmNow And dtmNow <= dtmEnd Then
                         LogMessageToFile("Not refreshing the data because of refresh sleep setting. ")
@@ -813,9 +824,9 @@ Public Class ODBC
 
 
     Private Function OpenDataWork(ByVal connectionstring As String, ByVal sql As String, ByVal TableDirect As Boolean) As DataTable
+        Dim con As OdbcConnection = Nothing
         Try
             Dim dsData As New DataSet
-            Dim con As OdbcConnection = Nothing
 
             ' An empty or Nothing connection string or SQL makes this return Nothing without
             ' opening a connection. An empty DataSet also returns Nothing.
@@ -878,17 +889,23 @@ Public Class ODBC
         Catch ex As System.Threading.ThreadAbortException
         Catch ex As Exception
             Throw New Exception(ex.Message)
+        Finally
+            If con IsNot Nothing Then con.Close()
         End Try
     End Function
 
     ''' <summary>
-    ''' System.Timers.Timer raises Elapsed on a thread-pool thread, so OpenData can run at the same
-    ''' time as calls from other threads. The .NET Framework timer swallows exceptions thrown from
-    ''' this handler.
+    ''' System.Timers.Timer raises Elapsed on a thread-pool thread. The load holds _SyncRoot, so
+    ''' GetData and Refresh on other threads wait for it. The .NET Framework timer swallows
+    ''' exceptions thrown from this handler.
     ''' </summary>
     Private Sub _tmrRefresh_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles _tmrRefresh.Elapsed
         Try
-            OpenData()
+            SyncLock _SyncRoot
+                Dim dtBefore As DataTable = _Data
+                OpenData()
+                If _Randomize AndAlso _Data IsNot dtBefore Then RandomizeRows()
+            End SyncLock
         Catch ex As Exception
             Throw New Exception(ex.Message)
         Finally
