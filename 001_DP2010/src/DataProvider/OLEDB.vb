@@ -338,7 +338,9 @@ Public Class OLEDB
         Set(value As Boolean)
             _AutoRefresh = value
             If _AutoRefresh Then
+                If _tmrRefresh IsNot Nothing Then _tmrRefresh.Dispose()
                 _tmrRefresh = New System.Timers.Timer
+                _tmrRefresh.AutoReset = False
                 ' RefreshRate is in seconds and Interval in milliseconds, so 60 becomes 60000.
                 ' Timer rejects an interval of zero or less, so RefreshRate must be positive when
                 ' AutoRefresh is turned on.
@@ -652,10 +654,10 @@ Public Class OLEDB
     End Function
 
     Public Function DataObjects() As List(Of String)
+        Dim oDBConnection As OleDbConnection = Nothing
         Try
             Dim odbcList As New System.Collections.Generic.List(Of String)
             Dim dSchema As New DataTable
-            Dim oDBConnection As OleDbConnection = Nothing
 
             oDBConnection = New OleDbConnection(ConnectionString)
             oDBConnection.Open()
@@ -677,6 +679,8 @@ Public Class OLEDB
             Return odbcList
         Catch ex As Exception
             Throw New System.Exception(ex.Message)
+        Finally
+            If oDBConnection IsNot Nothing Then oDBConnection.Close()
         End Try
 
     End Function
@@ -704,6 +708,7 @@ Public Class OLEDB
     End Function
 
     Public Function GetData() As DataTable
+        SyncLock _SyncRoot
         ' The cache is consulted only when nothing is loaded yet and both caching and continuous
         ' refresh are on.
         If ((_Data Is Nothing) And _UseDataCaching And _ContinuousRefresh) Then
@@ -726,11 +731,13 @@ Public Class OLEDB
         End If
 
         Return _Data
+        End SyncLock
     End Function
     Public Sub Refresh(Forced As Boolean)
         ' The flag is cleared first, so changes made through property setters do not force a load
         ' here. A non-forced call reloads only when continuous refresh is on and RefreshRate
         ' seconds have passed since the last load.
+        SyncLock _SyncRoot
         _NeedsRefresh = False
         If Forced = True Then
             _NeedsRefresh = True
@@ -743,8 +750,10 @@ Public Class OLEDB
             End If
         End If
         GetData()
+        End SyncLock
     End Sub
     Public Sub RandomizeRows()
+        SyncLock _SyncRoot
         Try
             If _Randomize = True AndAlso _Data IsNot Nothing Then
                 _Data = RandomizeDataTable(_Data)
@@ -753,11 +762,13 @@ Public Class OLEDB
         Catch ex As Exception
             LogMessageToFile("Randomize rows failed: " & ex.Message)
         End Try
+        End SyncLock
     End Sub
 
 
     Public Sub OpenData()
         RaiseEvent LogDebug("OpenData " & ConnectionStringForLogging)
+        SyncLock _SyncRoot
         ' With ccRetries = 1 there is a single attempt. A failure on the last attempt is rethrown,
         ' and Exit For ends the loop after a success.
         For Retries As Integer = 1 To ccRetries
@@ -772,7 +783,10 @@ Public Class OLEDB
                     dTime = Now.Hour * 60 + Now.Minute
                     Dim dStart As Double = DoNotRefreshBetweenBegin
                     Dim dEnd As Double = DoNotRefreshBetweenEnd
-                    If dEnd < dStart Then dEnd += 1440
+                    If dEnd < dStart Then
+                        dEnd += 1440
+                        If dTime < dStart Then dTime += 1440
+                    End If
                     If dStart <= dTime And dTime <= dEnd Then
                         LogMessageToFile("Not refreshing the data because of refresh sleep setting. ")
                         Exit Sub
@@ -812,12 +826,13 @@ Public Class OLEDB
             End Try
             Exit For
         Next
+        End SyncLock
     End Sub
     Private Function OpenDataWork(ByVal connectionstring As String, ByVal sql As String, TableDirect As Boolean) As DataTable
+        Dim oConn As OleDbConnection = Nothing
         Try
 
             Dim ds As New DataSet
-            Dim oConn As OleDbConnection = Nothing
             ' An empty connection string or SQL returns Nothing without opening a connection.
             If connectionstring Is Nothing OrElse connectionstring = "" Then Return Nothing
             If sql Is Nothing OrElse sql = "" Then Return Nothing
@@ -881,16 +896,25 @@ Public Class OLEDB
             'do nothing, happens on shutdown
         Catch ex As Exception
             Throw New System.Exception(ex.Message)
+        Finally
+            If oConn IsNot Nothing Then oConn.Close()
         End Try
 
     End Function
 
+    Private ReadOnly _SyncRoot As New Object
     Private WithEvents _tmrRefresh As System.Timers.Timer
 
     Private Sub _tmrRefresh_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles _tmrRefresh.Elapsed
 
         Try
-            OpenData()
+            SyncLock _SyncRoot
+                Dim oOldDataTable As DataTable = _Data
+                OpenData()
+                If _Randomize = True AndAlso oOldDataTable IsNot _Data Then
+                    RandomizeRows()
+                End If
+            End SyncLock
         Catch ex As Exception
             Throw New System.Exception(ex.Message)
         Finally
