@@ -51,6 +51,7 @@ namespace Opc.Ua.Client
         public Subscription DefaultSubscription { get; } = new Subscription();
         public int SubscriptionCount => _subscriptions.Count;
         public bool AddSubscription(Subscription subscription) { _subscriptions.Add(subscription); return true; }
+        public void Close() => _subscriptions.Clear();
 
         public void Browse(object requestHeader, object view, uint maxResultsToReturn, BrowseDescriptionCollection nodesToBrowse,
             out BrowseResultCollection results, out DiagnosticInfoCollection diagnosticInfos) => throw NoServer.Error("Browse");

@@ -120,6 +120,7 @@ Public Class OPCDatabase
 
 
 	Private WithEvents _tmrRefresh As System.Timers.Timer
+	Private ReadOnly _OpenDataLock As New Object
 
 	''' <summary>
 	''' The Tag is applied last, so its settings override the field defaults above.
@@ -322,6 +323,7 @@ Public Class OPCDatabase
 			If _AutoRefresh = True Then
 				' A new timer is created each time this is set to True; because the field is
 				' WithEvents, the Elapsed handler follows the new instance.
+				If _tmrRefresh IsNot Nothing Then _tmrRefresh.Dispose()
 				_tmrRefresh = New System.Timers.Timer()
 				' Interval is taken once here, e.g. RefreshRate 5 gives 5000 ms; later RefreshRate
 				' changes do not reach a running timer, and a zero rate makes the Interval setter
@@ -642,14 +644,15 @@ Public Class OPCDatabase
 			Connection = New ExchangeConnection(ConnectionString)
 			Connection.RuntimeLicense = "YOUR_CDATA_RUNTIME_LICENSE"
 			Connection.Open()
+			Try
+				Dim SourceList As List(Of String) = GetTablesName(Connection, "BASE TABLE")
 
-			Dim SourceList As List(Of String) = GetTablesName(Connection, "BASE TABLE")
-
-			For Each Item As String In SourceList
-				If ReturnVal.Contains(Item) = False Then ReturnVal.Add(Item)
-			Next Item
-
-			Connection.Close()
+				For Each Item As String In SourceList
+					If ReturnVal.Contains(Item) = False Then ReturnVal.Add(Item)
+				Next Item
+			Finally
+				Connection.Close()
+			End Try
 
 			Return ReturnVal
 		Catch ex As Exception
@@ -706,9 +709,11 @@ Public Class OPCDatabase
 			End If
 		End If
 		If _Data Is Nothing Or _NeedsRefresh = True Then
+			SyncLock _OpenDataLock
 			OpenData()
 			' OpenData leaves raising NewData to RandomizeRows when _Randomize is set.
 			If _Randomize = True Then RandomizeRows()
+			End SyncLock
 		End If
 		Return _Data
 	End Function
@@ -744,6 +749,7 @@ Public Class OPCDatabase
 	Public Sub OpenData()
 
 		RaiseEvent LogDebug("OpenData " & ConnectionStringForLogging)
+		SyncLock _OpenDataLock
 		For Counter As Integer = 1 To ccRetries
 			Try
 				' Quiet hours apply only when data already exists, so the first load always
@@ -756,7 +762,10 @@ Public Class OPCDatabase
 					Dim EndTime As Double = DoNotRefreshBetweenEnd
 					' End before Begin is moved a day forward, e.g. Begin 1320 and End 360 give
 					' the range 1320 to 1800.
-					If EndTime < BeginTime Then EndTime = EndTime + (24 * 60)
+					If EndTime < BeginTime Then
+						EndTime = EndTime + (24 * 60)
+						If NowHour < BeginTime Then NowHour = NowHour + (24 * 60)
+					End If
 					If BeginTime <= NowHour And NowHour <= EndTime Then
 						LogMessageToFile("Not refreshing the data because of refresh sleep setting. ")
 						Exit Sub
@@ -851,6 +860,7 @@ Public Class OPCDatabase
 				Threading.Thread.Sleep(25)
 			End Try
 		Next Counter
+		End SyncLock
 	End Sub
 
 	''' <summary>
@@ -925,7 +935,9 @@ Public Class OPCDatabase
 	End Function
 
 	Public Function TestConnection() As Boolean
-		Me.Connect()
+		Dim testSession As Session = Me.Connect()
+		testSession.Close()
+		Return True
 	End Function
 
 	' connect to the server.
@@ -949,7 +961,7 @@ Public Class OPCDatabase
 		Dim config As ApplicationConfiguration = application.ApplicationConfiguration
 
 		' get the endpoint by connecting to the server.
-		Dim selectedEndpoint As EndpointDescription = CoreClientUtils.SelectEndpoint(Me.Server, False, 5000)
+		Dim selectedEndpoint As EndpointDescription = CoreClientUtils.SelectEndpoint(Me.Server, Me.UseSecurity, 5000)
 
 		' create the endpoint configuration (use the application configuration to provide default values).
 		config.ApplicationName = "ValneRio-IOT-Client"
@@ -965,10 +977,10 @@ Public Class OPCDatabase
 		Dim identity As New UserIdentity()
 
 		' Uses an anonymous identity and the current culture as the preferred locale.
-		Dim connectTask = Me.ConnectOPC(Me.Server, False, 5000, config, identity, preferredLocales)
-		' ConnectOPC logs errors and returns Nothing, so a failed connect surfaces at the next
-		' line as a NullReferenceException.
-		Dim sessionTemp As Session = connectTask.Result
+		Dim connectTask = Me.ConnectOPC(Me.Server, Me.UseSecurity, 5000, config, identity, preferredLocales)
+		' ConnectOPC logs errors and rethrows them, so a failed connect surfaces here with the
+		' original exception.
+		Dim sessionTemp As Session = connectTask.GetAwaiter().GetResult()
 
 		Dim Count As Integer = sessionTemp.SubscriptionCount
 
@@ -976,7 +988,7 @@ Public Class OPCDatabase
 
 	End Function
 	''' <summary>
-	''' Returns Nothing instead of throwing; the inner exception is logged too when present.
+	''' Logs the error and rethrows it; the inner exception is logged too when present.
 	''' </summary>
 	Private Async Function ConnectOPC(serverUrl As String, usSecure As Boolean, timeOut As Integer, config As ApplicationConfiguration, identity As UserIdentity, locales As List(Of String)) As Task(Of Session)
 		Try
@@ -994,17 +1006,23 @@ Public Class OPCDatabase
 			End If
 
 			modFunctions.LogMessageToFile("OPC Connect error: " & ex.Message)
+			Throw
 
 		End Try
 	End Function
 
 	''' <summary>
-	''' Runs on a thread-pool thread, so OpenData can overlap with calls from the presentation
-	''' thread.
+	''' Runs on a thread-pool thread; OpenData takes a lock so it does not overlap with calls from
+	''' the presentation thread.
 	''' </summary>
 	Private Sub _tmrRefresh_Elapsed(ByVal sender As System.Object, ByVal e As System.Timers.ElapsedEventArgs) Handles _tmrRefresh.Elapsed
 		Try
-			OpenData()
+			SyncLock _OpenDataLock
+				Dim OldData As DataTable = _Data
+				OpenData()
+				' OpenData leaves NewData to RandomizeRows when Randomize is on.
+				If _Randomize AndAlso OldData IsNot _Data Then RandomizeRows()
+			End SyncLock
 		Catch ex As Exception
 			' System.Timers.Timer discards exceptions thrown from Elapsed, so this does not reach
 			' the caller.
@@ -1127,6 +1145,7 @@ Public Class OPCDatabase
 
 				' Only nodes that hit BadNoContinuationPoints are browsed again.
 				nodesToBrowse = unprocessedOperations
+				unprocessedOperations = New BrowseDescriptionCollection()
 			End While
 
 			Return references
