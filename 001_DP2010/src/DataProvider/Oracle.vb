@@ -62,6 +62,7 @@ Namespace DataProvider
         Dim _Randomize As Boolean
         Private _Variables As NameValueCollection
         Private WithEvents _tmrRefresh As System.Timers.Timer
+        Private ReadOnly _DataLock As New Object
 
 #End Region
 
@@ -218,6 +219,10 @@ Namespace DataProvider
 
                     ' Assigning to the WithEvents field moves the Elapsed handler onto this new
                     ' timer.
+                    If Not _tmrRefresh Is Nothing Then
+                        _tmrRefresh.Stop()
+                        _tmrRefresh.Dispose()
+                    End If
                     _tmrRefresh = New System.Timers.Timer
 
                     ' DP2010 Refreshrate is in seconds, the timer interval setting is in milliseconds.
@@ -593,12 +598,12 @@ Namespace DataProvider
         End Function
 
         Public Function DataObjects() As List(Of String)
+            Dim x As OracleConnection = Nothing
             Try
 
                 Dim d As New List(Of String)
                 Dim r As DataRow
                 Dim t As New DataTable
-                Dim x As OracleConnection = Nothing
 
                 x = New OracleConnection(ConnectionString)
                 x.Open()
@@ -631,6 +636,8 @@ Namespace DataProvider
                 ' Only the message is kept. The original exception type and stack are lost here
                 ' and in the other rethrows.
                 Throw New Exception(ex.Message)
+            Finally
+                If x IsNot Nothing Then x.Close()
             End Try
         End Function
 
@@ -663,6 +670,7 @@ Namespace DataProvider
             ' If caching is turned on and the data is not read, then read the cache data.
             ' If there is no cache data, then the data will need to be refreshed.
 
+            SyncLock _DataLock
             If _Data Is Nothing And _UseDataCaching = True And _ContinuousRefresh = True Then
                 Dim d As DataTable
                 Dim c As New Cache
@@ -691,6 +699,7 @@ Namespace DataProvider
             End If
 
             Return _Data
+            End SyncLock
 
         End Function
 
@@ -698,6 +707,7 @@ Namespace DataProvider
 
             ' If we receive a request to refresh with Forced then retrieve new data
             ' even though the Refreshrate or queryname have not been changed.
+            SyncLock _DataLock
             _NeedsRefresh = False
 
             If Forced = True Then
@@ -712,6 +722,7 @@ Namespace DataProvider
             End If
 
             GetData()
+            End SyncLock
 
         End Sub
 
@@ -755,7 +766,10 @@ Namespace DataProvider
                         Dim b3 As Double = DoNotRefreshBetweenEnd
 
                         ' If the refresh sleep begins before midnight (e.g. 22:00 - 04:00)
-                        If b3 < b2 Then b3 = b3 + 1440
+                        If b3 < b2 Then
+                            b3 = b3 + 1440
+                            If b1 < b2 Then b1 = b1 + 1440
+                        End If
 
                         If b2 <= b1 And b1 <= b3 Then
                             ' Between begin and end, going to sleep.
@@ -820,6 +834,7 @@ Namespace DataProvider
         End Sub
 
         Private Function OpenDataWork(ByVal connString As String, ByVal sqlText As String, ByVal TableDirect As Boolean) As System.Data.DataTable
+            Dim c As OracleConnection = Nothing
             Try
 
                 ' Retrieve data and return in a DataTable array.
@@ -828,7 +843,6 @@ Namespace DataProvider
                 LogMessageToFile("OpenDataWork " & TableDirect.ToString)
 
                 Dim d As New System.Data.DataSet
-                Dim c As OracleConnection = Nothing
 
                 ' Check if settings are valid.
                 If connString = "" Then Exit Function
@@ -905,6 +919,8 @@ Namespace DataProvider
                 ' Take no action.
             Catch ex As Exception
                 Throw New Exception(ex.Message)
+            Finally
+                If c IsNot Nothing Then c.Close()
             End Try
 
         End Function
@@ -920,11 +936,17 @@ Namespace DataProvider
             ' This is specific to the child object.
 
             Try
-                OpenData()
+                SyncLock _DataLock
+                    Dim d1 As DataTable = _Data
+                    OpenData()
+                    ' Only new data is shuffled; RandomizeRows then pushes it.
+                    If _Data IsNot d1 Then RandomizeRows()
+                End SyncLock
 
             Catch ex As Exception
                 ' The .NET Framework Timers.Timer suppresses exceptions thrown from Elapsed
                 ' handlers, so this does not reach the add-in.
+                LogMessageToFile("Timer refresh failed: " & ex.Message)
                 Throw New Exception(ex.Message)
             Finally
 
