@@ -84,6 +84,8 @@ Public Class RSSFeed
 
     Private WithEvents _tmrRefresh As System.Timers.Timer
 
+    Private ReadOnly _SyncRoot As New Object
+
     ''' <summary>
     ''' An empty tag leaves every setting at its default. The properties collection is kept by
     ''' reference and handed to the filter on each fetch.
@@ -289,7 +291,7 @@ Public Class RSSFeed
             _AutoRefresh = Value
 
             If _AutoRefresh Then
-                _tmrRefresh = New Timers.Timer
+                If _tmrRefresh Is Nothing Then _tmrRefresh = New Timers.Timer
                 ' Interval is in milliseconds, so a rate of 60 seconds gives 60000.
                 ' System.Timers.Timer rejects an interval of zero or less with ArgumentException.
                 ' The interval is fixed when the timer starts, and a later RefreshRate change does
@@ -633,6 +635,7 @@ Public Class RSSFeed
     End Property
 
     Public Function GetData() As System.Data.DataTable
+        SyncLock _SyncRoot
 
         ' The cache is read only when nothing is loaded in memory, caching is on and continuous
         ' refresh is on.
@@ -663,6 +666,7 @@ Public Class RSSFeed
         End If
 
         Return _Data
+        End SyncLock
     End Function
 
     Public Sub Refresh(Forced As Boolean)
@@ -705,6 +709,7 @@ Public Class RSSFeed
 
     Public Sub OpenData()
         RaiseEvent LogDebug("OpenData " & _URL)
+        SyncLock _SyncRoot
 
         ' Runs ccRetries attempts. With the value 1, the first failure is rethrown to the caller,
         ' and Throw ex restarts the exception's stack trace at this line.
@@ -712,8 +717,9 @@ Public Class RSSFeed
             Try
                 ' The quiet window applies only once data exists, so the first load always
                 ' fetches. Times are minutes since local midnight, and both ends are inclusive.
-                ' When End is below Begin, End gets 1440 added. For example, Begin 1320 and End
-                ' 360 become 1320 to 1800, so 23:00 (1380) is skipped.
+                ' When End is below Begin, End gets 1440 added, and so does a current time before
+                ' Begin. For example, Begin 1320 and End 360 become 1320 to 1800, so 23:00 (1380)
+                ' and 03:00 (1620) are skipped.
                 If _DoNotRefreshBetween = True And _Data IsNot Nothing Then
                     ' check the current time to see if we can refresh at this time
                     Dim nowTime As Double = (Now.Hour * 60) + Now.Minute
@@ -723,6 +729,7 @@ Public Class RSSFeed
 
                     If endTime < startTime Then
                         endTime += 1440
+                        If nowTime < startTime Then nowTime += 1440
                     End If
 
                     If startTime <= nowTime And nowTime <= endTime Then
@@ -777,6 +784,7 @@ Public Class RSSFeed
                 End If
             End Try
         Next
+        End SyncLock
 
     End Sub
 
@@ -797,10 +805,11 @@ Public Class RSSFeed
 
             ' A failure whose message contains "atom" in any letter case falls back to the Atom
             ' reader, and that reader's own errors reach the caller. Any other failure is
-            ' swallowed and Nothing is returned.
+            ' rethrown to the caller.
             If ex.Message.ToLower.Contains("atom") Then
                 Return OpenDataWorkATOM(RSSFeed)
             End If
+            Throw
 
         End Try
 
