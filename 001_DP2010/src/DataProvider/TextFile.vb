@@ -72,6 +72,7 @@ Public Class TextFile
     Dim _Variables As Specialized.NameValueCollection
 
     Dim WithEvents _tmrRefresh As System.Timers.Timer
+    Private ReadOnly _SyncRoot As New Object
 
 
     Public Sub New(ByVal Presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal UseDataCaching As Boolean, ByVal PresentationProperties As System.Collections.Specialized.NameValueCollection, ByVal Tag As String)
@@ -333,7 +334,9 @@ Public Class TextFile
         Set(value As Boolean)
             _AutoRefresh = value
             If _AutoRefresh Then
+                If Not Me._tmrRefresh Is Nothing Then Me._tmrRefresh.Dispose()
                 Me._tmrRefresh = New Timers.Timer
+                Me._tmrRefresh.AutoReset = False
                 ' RefreshRate is in seconds, so 60 gives 60000 ms. The interval is taken once
                 ' here, so later RefreshRate changes do not reach a running timer.
                 Me._tmrRefresh.Interval = _RefreshRate * 1000
@@ -661,6 +664,7 @@ Public Class TextFile
     Public Function GetData() As DataTable
         ' The cache is consulted only when nothing is in memory and caching and continuous refresh
         ' are both on. A hit clears _NeedsRefresh, so the file is not read on this call.
+        SyncLock _SyncRoot
         If _Data Is Nothing And _UseDataCaching = True And _ContinuousRefresh = True Then
             Dim C As New Cache
 
@@ -683,9 +687,11 @@ Public Class TextFile
         End If
 
         GetData = _Data
+        End SyncLock
     End Function
 
     Public Sub Refresh(ByVal Forced As Boolean)
+        SyncLock _SyncRoot
         _NeedsRefresh = False
 
         ' A forced refresh bypasses the ContinuousRefresh setting. Otherwise, with continuous
@@ -699,9 +705,11 @@ Public Class TextFile
         End If
 
         Call GetData()
+        End SyncLock
     End Sub
 
     Public Sub RandomizeRows()
+        SyncLock _SyncRoot
         Try
             If _Randomize = True Then
                 If _Data IsNot Nothing Then
@@ -712,6 +720,7 @@ Public Class TextFile
         Catch ex As Exception
             LogMessageToFile("Randomize rows failed: " & ex.Message)
         End Try
+        End SyncLock
 
     End Sub
 
@@ -724,6 +733,7 @@ Public Class TextFile
 
         ' ccRetries is 1, so the loop runs once: the pause branch is never reached and the first
         ' exception is rethrown.
+        SyncLock _SyncRoot
         For I As Integer = 1 To ccRetries
             Try
                 'Do not refresh if data is available and time is in between begin and end times
@@ -742,7 +752,10 @@ Public Class TextFile
                     ' and End 360 give an end of 1800, so 23:30 (1410) falls inside. This check
                     ' only runs once data is loaded, so the first load is never skipped. The early
                     ' exit leaves _LastRefresh and _NeedsRefresh unchanged.
-                    If EndRestMinutes < BeginRestMinutes Then EndRestMinutes = EndRestMinutes + 1440
+                    If EndRestMinutes < BeginRestMinutes Then
+                        EndRestMinutes = EndRestMinutes + 1440
+                        If Minutes < BeginRestMinutes Then Minutes = Minutes + 1440
+                    End If
                     If BeginRestMinutes <= Minutes And Minutes <= EndRestMinutes Then
                         LogMessageToFile("Not refreshing the data because of refresh sleep setting. ")
 
@@ -791,6 +804,7 @@ Public Class TextFile
                 End If
             End Try
         Next
+        End SyncLock
     End Sub
 
     Private Function OpenDataWork(ByVal [file] As String, ByVal firstrowfieldnames As Boolean, ByVal separator As String, ByVal EnclosedInQuotes As Boolean) As DataTable
@@ -799,6 +813,7 @@ Public Class TextFile
         Dim tmpStr As String
         Dim tmpCounter As Integer
         Dim fieldnames As String()
+        Dim MyReader As Microsoft.VisualBasic.FileIO.TextFieldParser = Nothing
 
         Try
             dt = New DataTable
@@ -807,7 +822,7 @@ Public Class TextFile
             If [file] Is Nothing = False AndAlso [file] <> "" Then                                                                          ' Do we have a file name?
                 ' Bytes are decoded with Encoding.Default, the system ANSI code page on .NET
                 ' Framework.
-                Dim MyReader As New Microsoft.VisualBasic.FileIO.TextFieldParser([file], System.Text.Encoding.Default)                              ' Yes open the file for reading
+                MyReader = New Microsoft.VisualBasic.FileIO.TextFieldParser([file], System.Text.Encoding.Default)                              ' Yes open the file for reading
 
                 MyReader.TextFieldType = FieldType.Delimited                                                                                    ' Fields delimited
                 MyReader.Delimiters = New String() {separator}                                                            ' Fields delimited by the separator
@@ -856,7 +871,8 @@ Public Class TextFile
                     ' empty cell keeps it as String. With no rows the inner loop never runs, so
                     ' every column becomes Double. IsNumeric and CDbl follow the current culture:
                     ' "1,5" is 1.5 where the comma is the decimal separator.
-                    For I = 0 To dt.Columns.Count - 1
+                    For Each Col As DataColumn In dt.Columns.Cast(Of DataColumn).ToArray()
+                        Dim I As Integer = Col.Ordinal
                         tmp = True
                         For Each DR As DataRow In dt.Rows
                             If Not IsNumeric(DR(I)) Then
@@ -941,6 +957,8 @@ Public Class TextFile
 
         Catch ex As Exception
             Throw New Exception(ex.Message)
+        Finally
+            If MyReader IsNot Nothing Then MyReader.Dispose()
         End Try
 
     End Function
@@ -971,9 +989,13 @@ Public Class TextFile
 
     Private Sub _tmrRefresh_Elapsed(sender As Object, e As ElapsedEventArgs) Handles _tmrRefresh.Elapsed
         Try
-            ' This calls OpenData directly, so the Randomize step in GetData is skipped. With
-            ' Randomize on, no NewData event is raised from here.
-            Call Me.OpenData()
+            ' OpenData leaves NewData to RandomizeRows when Randomize is on, so a tick that loaded
+            ' changed data shuffles it here.
+            SyncLock _SyncRoot
+                Dim OldData As DataTable = _Data
+                Call Me.OpenData()
+                If _Randomize AndAlso OldData IsNot _Data Then Call RandomizeRows()
+            End SyncLock
         Catch ex As Exception
             Throw New Exception(ex.Message)
         Finally
