@@ -31,6 +31,7 @@ Public Class XMLFile
   Private _NeedsRefresh As Boolean = False
   Private _LastRefresh As Date = New Date(2000, 1, 1, 0, 0, 0)
   Private _NewData As Boolean = False
+  Private ReadOnly _RefreshLock As New Object
 
   ' query settings
   Private _ID As Double
@@ -579,7 +580,9 @@ Public Class XMLFile
       _AutoRefresh = Value
       If _AutoRefresh = True Then
 
+        If _tmrRefresh IsNot Nothing Then _tmrRefresh.Dispose()
         _tmrRefresh = New System.Timers.Timer
+        _tmrRefresh.AutoReset = False
         ' RefreshRate is in seconds, e.g. 60 gives 60000 ms. The interval is fixed when the timer
         ' is created, so later RefreshRate changes do not reach a running timer.
         _tmrRefresh.Interval = _RefreshRate * 1000
@@ -624,10 +627,10 @@ Public Class XMLFile
   End Property
 
   Public Function DataObjects() As List(Of String)
+    Dim oClient As New WebClient()
     Try
       Dim objColumnList As New List(Of String)
       Dim oDataset As New DataSet()
-      Dim oClient As New WebClient()
 
       Net.ServicePointManager.Expect100Continue = True
       Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
@@ -649,7 +652,9 @@ Public Class XMLFile
           Dim prxCred As New Net.NetworkCredential(Username, Password)
           oClient.Proxy.Credentials = prxCred
         End If
-      Catch
+      Catch ex As Exception
+        LogMessageToFile("Proxy error: " & ex.Message)
+        If UseProxy Then Throw
       End Try
       Dim st As New System.IO.MemoryStream(oClient.DownloadData(_Filename))
       'Read the data in the XML file
@@ -671,7 +676,8 @@ Public Class XMLFile
     Catch ex As Exception
       ' Callers get a plain Exception carrying only the original message.
       Throw New Exception(ex.Message)
-
+    Finally
+      oClient.Dispose()
     End Try
 
   End Function
@@ -701,6 +707,7 @@ Public Class XMLFile
   End Function
 
   Public Function GetData() As DataTable
+    SyncLock _RefreshLock
 
     ' The cache is read only before any data is loaded, and only with both caching and continuous
     ' refresh on. A hit clears _NeedsRefresh so this call does not download.
@@ -722,12 +729,14 @@ Public Class XMLFile
     End If
 
     Return _Data
+    End SyncLock
 
   End Function
 
   Public Sub Refresh(ByVal Forced As Boolean)
     ' The flag is cleared first, so property changes made since the last load are dropped unless
     ' Forced is set or the refresh rate has elapsed.
+    SyncLock _RefreshLock
     _NeedsRefresh = False
     If Forced = True Then
       _NeedsRefresh = True
@@ -741,9 +750,11 @@ Public Class XMLFile
     End If
     ' get the data. It will check if necessary to refresh
     Me.GetData()
+    End SyncLock
   End Sub
 
   Public Sub RandomizeRows()
+    SyncLock _RefreshLock
     Try
       If _Randomize = True AndAlso Not _Data Is Nothing Then
         _Data = RandomizeDataTable(_Data)
@@ -752,6 +763,7 @@ Public Class XMLFile
     Catch ex As Exception
       LogMessageToFile("Randomize rows failed: " & ex.Message)
     End Try
+    End SyncLock
   End Sub
 
   Public Sub OpenData()
@@ -775,6 +787,7 @@ Public Class XMLFile
           If myStop < myStart Then
             'Time roles over midnight
             myStop = myStop + 1440
+            If myNow < myStart Then myNow = myNow + 1440
           End If
 
           If myStart <= myNow And myNow <= myStop Then
@@ -867,8 +880,8 @@ Public Class XMLFile
             Else
               'Load proxy settings
               LogMessageToFile("Using specific proxy settings ")
-              ' CInt throws on an empty or non-numeric port. The error is logged and the download
-              ' goes ahead with whatever proxy the client already had.
+              ' CInt throws on an empty or non-numeric port. The error is logged and passed on, so
+              ' nothing is downloaded without the configured proxy.
               oClient.Proxy = New WebProxy(ProxyServer, CInt(ProxyPort))
               oClient.Proxy.Credentials = New System.Net.NetworkCredential(ProxyUsername, ProxyPassword)
               Dim Username As String = ProxyUsername
@@ -878,12 +891,14 @@ Public Class XMLFile
             End If
           Catch ex As Exception
             LogMessageToFile("Proxy error: " & ex.Message)
+            If UseProxy Then Throw
           End Try
           LogMessageToFile("Proxy settings done")
 
           ' Each pass reads into the same DataSet, so tables accumulate. A result is accepted once
           ' more than one table exists. After 20 passes, up to 57 seconds of sleeping, it
           ' continues with whatever was read.
+          Try
           If YahooWeather([file]) = True Then
             ' for yahoo weather try a multiple times.
             ' occasionally it will succeed but returns a weird xml formatted result"             
@@ -910,10 +925,12 @@ Public Class XMLFile
             oDataTable = oDataSet.Tables(Datatable)
           End If
 
+          Finally
           Try
-            st.Dispose()
+            If st IsNot Nothing Then st.Dispose()
             oClient.Dispose()
           Catch
+          End Try
           End Try
 
 
@@ -990,7 +1007,11 @@ Public Class XMLFile
   ''' </summary>
   Private Sub _tmrRefresh_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles _tmrRefresh.Elapsed
     Try
-      OpenData()
+      SyncLock _RefreshLock
+        Dim oldDT As DataTable = _Data
+        OpenData()
+        If _Randomize = True AndAlso Not oldDT Is _Data Then RandomizeRows()
+      End SyncLock
     Catch ex As Exception
       Throw New Exception(ex.Message)
     Finally
