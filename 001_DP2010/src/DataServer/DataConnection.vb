@@ -1219,7 +1219,7 @@ Namespace DataServer
                     Case enumConnectionTypes.MicrosoftSharePoint
                         DataObjects = _MicrosoftSharePoint.DataObjects
                     Case enumConnectionTypes.DynamicWeatherForecastIO
-                        DataObjects = _DynamicWeather.DataObjects
+                        DataObjects = _DynamicWeatherForecastIO.DataObjects
                     Case enumConnectionTypes.MicrosoftExchange
                         DataObjects = _MicrosoftExchange.DataObjects
                     Case enumConnectionTypes.MicrosoftOutlook
@@ -1236,7 +1236,9 @@ Namespace DataServer
             Catch ex As Exception
                 _ErrorState = True
                 Message = "Error dataobjects: " & ex.Message
-                Message = "Error while retrieving data objects " & _DisplayName.Trim & ": " & ex.Message
+                If Not _DisplayName Is Nothing Then
+                    Message = "Error while retrieving data objects " & _DisplayName.Trim & ": " & ex.Message
+                End If
                 LogMessageToFile(Message)
 
                 If _ErrorStateGiven = False Then
