@@ -94,6 +94,7 @@ Public Class Server
 
   Private WorkMaxThreads As Integer = 5
   Private WorkRunningThreads As Integer
+  Private ReadOnly WorkLock As New Object
 
   Private StopRefreshing As Boolean = False
   Public Function Refresh(ByVal server As String, ByVal Forced As Boolean) As Boolean
@@ -204,7 +205,9 @@ Public Class Server
                   _DataServerRefreshThread.Priority = ThreadPriority.Normal
                   _DataServerRefreshThread.Start()
 
-                  Me.WorkRunningThreads += 1
+                  SyncLock Me.WorkLock
+                    Me.WorkRunningThreads += 1
+                  End SyncLock
                 Catch ex As Exception
                 End Try
               Next
@@ -269,24 +272,32 @@ Public Class Server
 
                   If DT IsNot Nothing Then
                     RaiseEvent WorkStopsWithSuccess(DC.ID, DT.Rows.Count & " record(s)")
+                  End If
+                  Dim Ended As Boolean
+                  SyncLock WorkLock
                     WorkCount -= 1
                     WorkRunningThreads -= 1
+                    Ended = WorkCount <= 0
+                  End SyncLock
 
-                    LogMessageToFile("WorkRunningThreads - 1 ")
+                  LogMessageToFile("WorkRunningThreads - 1 ")
 
-                    ' The counters only move when a table came back or an exception was thrown.
-                    If WorkCount <= 0 Then
-                      RaiseEvent WorkEnded()
-                    End If
+                  ' The counters move once per refresh, whether or not a table came back.
+                  If Ended Then
+                    RaiseEvent WorkEnded()
                   End If
                 Catch ex As Exception
                   RaiseEvent WorkStopsWithError(DC.ID, ex.Message)
-                  WorkCount -= 1
-                  WorkRunningThreads -= 1
+                  Dim ErrEnded As Boolean
+                  SyncLock WorkLock
+                    WorkCount -= 1
+                    WorkRunningThreads -= 1
+                    ErrEnded = WorkCount <= 0
+                  End SyncLock
 
                   LogMessageToFile("WorkRunningThreads - 1 (b)")
 
-                  If WorkCount <= 0 Then
+                  If ErrEnded Then
                     RaiseEvent WorkEnded()
                   End If
                 Finally
@@ -331,6 +342,10 @@ Public Class Server
           SyncLock Svr.DataSet
             If Svr.DataSet.Tables.Contains(CStr(DataConnectionID)) Then
               If Svr.DataSet.Tables(CStr(DataConnectionID)).Columns.Count = 0 Then
+                SyncLock Me.WorkLock
+                  Me.WorkCount += 1
+                  Me.WorkRunningThreads += 1
+                End SyncLock
                 Me.RefreshDataConnection(server, DataConnectionID, True)
               End If
               ' Looked up again by name, so the table added by the refresh is returned.
