@@ -135,9 +135,7 @@ Public Class DatabaseObject
             Next
 
             ' Preselects the first item so that a name that can't be matched, or a custom SQL
-            ' connection, still leaves a list selection. This also makes IsValid pass whenever the
-            ' list has items. With an empty list nothing is selected, and validity then rests on
-            ' the SQL text alone.
+            ' connection, still leaves a list selection. With an empty list nothing is selected.
             If ListBoxDataObjects.Items.Count > 0 Then ListBoxDataObjects.SelectedIndex = 0
 
             LogMessageToFile("DataObject - DataConnection - Set " & _connection.Type.ToString)
@@ -254,16 +252,17 @@ Public Class DatabaseObject
         End Set
     End Property
     ''' <summary>
-    ''' Either source counts, whichever radio is checked. A list selection alone enables OK even
-    ''' while Custom SQL is chosen with an empty text box. Switching radios does not re-run this
-    ''' check.
+    ''' Only the source of the checked radio counts: a list selection for data objects, otherwise
+    ''' non-empty SQL text. Switching radios re-runs this check.
     ''' </summary>
     Private Sub IsValid()
         Dim _IsValid As Boolean = False
 
-        ' Or evaluates both sides. TextBox.Text is never Nothing, so the Length call cannot fail.
-        If ListBoxDataObjects.SelectedIndex <> -1 Or TextBoxCustomSQL.Text.Length > 0 Then
-            _IsValid = True
+        ' TextBox.Text is never Nothing, so the Length call cannot fail.
+        If RadioButtonDataObjects.Checked Then
+            _IsValid = ListBoxDataObjects.SelectedIndex <> -1
+        Else
+            _IsValid = TextBoxCustomSQL.Text.Length > 0
         End If
 
         Valid = _IsValid
@@ -465,13 +464,15 @@ Public Class DatabaseObject
         End Try
     End Sub
     ''' <summary>
-    ''' Radio changes update which controls are enabled, not validity.
+    ''' Radio changes update which controls are enabled and re-run the validity check.
     ''' </summary>
     Private Sub RadioButtonCustomSQL_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles RadioButtonCustomSQL.CheckedChanged
         SetControls()
+        IsValid()
     End Sub
     Private Sub RadioButtonDataObjects_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles RadioButtonDataObjects.CheckedChanged
         SetControls()
+        IsValid()
     End Sub
     ''' <summary>
     ''' Each source control is enabled only for its own mode, and the interval only for continuous
@@ -1177,6 +1178,7 @@ Public Class DatabaseObject
                     _connection.XMLFile.ColumnSelection = frm.ColumnSelection
             End Select
         End If
+        frm.Dispose()
     End Sub
     ''' <summary>
     ''' Typing re-runs the validity check so OK follows the text.
