@@ -167,7 +167,7 @@ Public Class Formatting
             End Set
         End Property
 
-        Public CellFormattingGeneral As clsCellformattingGeneral
+        Public CellFormattingGeneral As clsCellformattingGeneral = New clsCellformattingGeneral("")
         Public CellFormattingNumber As clsCellFormattingNumber
         Public CellFormattingCurrency As clsCellFormattingCurrency
         Public CellFormattingDateTime As clsCellFormattingDateTime
@@ -179,7 +179,7 @@ Public Class Formatting
         End Sub
         ''' <summary>
         ''' The tag holds the type number, then type-specific fields, separated by Chr(10). An empty
-        ''' tag leaves Type at General and creates no formatter.
+        ''' tag leaves Type at General with the default General formatter.
         ''' </summary>
         Public Sub New(Shape As PowerPoint.Shape, Tag As String)
             _Shape = Shape
@@ -304,7 +304,7 @@ Public Class Formatting
                         If bNeg Then
                             s = "(" & s & ")"
                         End If
-                        Return s
+                        Return CStr(value)
                     End If
                 Catch ex As Exception
                     Return "Error"
@@ -482,11 +482,11 @@ Public Class Formatting
                             ' These branches cut characters from the end of the value as text,
                             ' with no number parsing. Input shorter than the cut throws and
                             ' returns "Error".
-                            Return value.substring(0, value.length - 1)
+                            Return value.ToString.Substring(0, value.ToString.Length - 1)
                         ElseIf Format.ToUpper.StartsWith("\N\ REMOVELAST2CHARACTERS") Then
-                            Return value.substring(0, value.length - 2)
+                            Return value.ToString.Substring(0, value.ToString.Length - 2)
                         ElseIf Format.ToUpper.StartsWith("\N\ REMOVELAST3CHARACTERS") Then
-                            Return value.substring(0, value.length - 3)
+                            Return value.ToString.Substring(0, value.ToString.Length - 3)
                         ElseIf Format.ToUpper.StartsWith("\N\") Then
                             Dim sF As String = Format.Substring(Len("\N\"))
                             ' The value must convert to Double. Otherwise the result is "Error".
