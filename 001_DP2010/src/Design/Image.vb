@@ -117,7 +117,7 @@ Public Class Image
 
   Public Property Column As String
     Get
-      If ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEIMAGE COLUMN") Is Nothing Then Return True Else Return ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEIMAGE COLUMN")
+      If ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEIMAGE COLUMN") Is Nothing Then Return "" Else Return ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEIMAGE COLUMN")
     End Get
     Set(value As String)
       WriteTag("PRESENTATIONPOINT DATAPOINT SHAPEIMAGE COLUMN", value)
