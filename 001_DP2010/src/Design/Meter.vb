@@ -189,7 +189,7 @@ Public Class Meter
       If ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEMETER MULTIPLIER") Is Nothing Then Return 1 Else Return Convert.ToDouble(ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEMETER MULTIPLIER"), Globalization.CultureInfo.InvariantCulture)
     End Get
     Set(value As Double)
-      WriteTag("PRESENTATIONPOINT DATAPOINT SHAPEMETER MULTIPLIER", Convert.ToDouble(value, Globalization.CultureInfo.InvariantCulture))
+      WriteTag("PRESENTATIONPOINT DATAPOINT SHAPEMETER MULTIPLIER", value.ToString(Globalization.CultureInfo.InvariantCulture))
     End Set
   End Property
 
