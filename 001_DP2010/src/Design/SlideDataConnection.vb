@@ -122,7 +122,7 @@ Namespace Design
         End Function
 
         Private Sub WriteTag(ByVal TagName As String, ByVal TagValue As String)
-            If TagExists(TagName) Then
+            If _Slide IsNot Nothing AndAlso TagExists(TagName) Then
                 _Slide.Tags.Delete(TagName)
             End If
             If _Slide Is Nothing Then
