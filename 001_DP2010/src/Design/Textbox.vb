@@ -28,7 +28,7 @@ Namespace Design
         Private Function ReadTag(TagName As String) As Object
 
             ' The first read copies every tag of the shape into _TagCache, and later reads use
-            ' that copy until WriteTag clears _CacheRead.
+            ' that copy until a write clears _CacheRead.
             If Not _CacheRead Then
 
                 _TagCache = New Specialized.NameValueCollection
@@ -38,6 +38,8 @@ Namespace Design
                 While Not CacheReadComplete
 
                     Try
+
+                        _TagCache.Clear()
 
                         For i As Integer = 1 To _Shape.Tags.Count
 
@@ -442,6 +444,7 @@ Namespace Design
                 ' tag.
                 value.Shape = _Shape
                 value.WriteTag()
+                _CacheRead = False
             End Set
         End Property
 
