@@ -557,7 +557,7 @@ Public Class Upgrades
                                                     'currency
                                                     cs.Type = Formatting.enumCellFormatType.Currency
                                                     cs.CellFormattingCurrency.DecimalPlaces = CInt(setupstring(1))
-                                                    cs.CellFormattingCurrency.SymbolCulture = setupstring(3)
+                                                    cs.CellFormattingCurrency.SymbolCulture = setupstring(2)
                                                 ' Types 3, 4 and 6 keep the General type set above.
                                                 Case 3, 4
                                                     'date, with custom code...
@@ -730,9 +730,8 @@ Public Class Upgrades
             ' UpgradingNeeded returns False for the presentation.
             If TakeOffTag.StartsWith("TAKE-OFF ") Then _Presentation.Tags.Delete(TakeOffTag)
         Next
-        ' Tags on the slide master's shapes are cleared only when the presentation has a title
-        ' master.
-        If _Presentation.HasTitleMaster Then
+        ' Tags on the slide master's shapes are cleared as well.
+        If _Presentation.SlideMaster IsNot Nothing Then
             For Each s As PowerPoint.Shape In _Presentation.SlideMaster.Shapes
                 For i = s.Tags.Count To 1 Step -1
                     TakeOffTag = s.Tags.Name(i)
