@@ -398,21 +398,21 @@ Public Class DynamicNews
                 If _SortAD1 = "D" Then
                     advancedsettings.ComboBoxSortAD1.SelectedIndex = 1
                 Else
-                    advancedsettings.ComboBoxSortAD1.SelectedItem = 0
+                    advancedsettings.ComboBoxSortAD1.SelectedIndex = 0
                 End If
             End If
             If Not _SortAD2 Is Nothing Then
                 If _SortAD2 = "D" Then
                     advancedsettings.ComboBoxSortAD2.SelectedIndex = 1
                 Else
-                    advancedsettings.ComboBoxSortAD2.SelectedItem = 0
+                    advancedsettings.ComboBoxSortAD2.SelectedIndex = 0
                 End If
             End If
             If Not _SortAD3 Is Nothing Then
                 If _SortAD3 = "D" Then
                     advancedsettings.ComboBoxSortAD3.SelectedIndex = 1
                 Else
-                    advancedsettings.ComboBoxSortAD3.SelectedItem = 0
+                    advancedsettings.ComboBoxSortAD3.SelectedIndex = 0
                 End If
             End If
 
@@ -452,6 +452,7 @@ Public Class DynamicNews
             _FilterData = advancedsettings.Filter
             _FilterString = advancedsettings.FilterText
         End If
+        advancedsettings.Dispose()
 
     End Sub
 
