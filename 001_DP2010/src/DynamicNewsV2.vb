@@ -245,12 +245,14 @@ Partial Public Class DynamicNewsV2
         End Set
     End Property
 
+    Private _limitRows As Boolean
+
     Public Property LimitRows As Boolean
         Get
-            Return CheckBoxDownloadImagesLocally.Checked
+            Return _limitRows
         End Get
         Set(value As Boolean)
-            CheckBoxDownloadImagesLocally.Checked = value
+            _limitRows = value
         End Set
     End Property
 
@@ -440,21 +442,21 @@ Partial Public Class DynamicNewsV2
                     If _SortAD1 = "D" Then
                         .ComboBoxSortAD1.SelectedIndex = 1
                     Else
-                        .ComboBoxSortAD1.SelectedItem = 0
+                        .ComboBoxSortAD1.SelectedIndex = 0
                     End If
                 End If
                 If Not _SortAD2 Is Nothing Then
                     If _SortAD2 = "D" Then
                         .ComboBoxSortAD2.SelectedIndex = 1
                     Else
-                        .ComboBoxSortAD2.SelectedItem = 0
+                        .ComboBoxSortAD2.SelectedIndex = 0
                     End If
                 End If
                 If Not _SortAD3 Is Nothing Then
                     If _SortAD3 = "D" Then
                         .ComboBoxSortAD3.SelectedIndex = 1
                     Else
-                        .ComboBoxSortAD3.SelectedItem = 0
+                        .ComboBoxSortAD3.SelectedIndex = 0
                     End If
                 End If
             Catch ex As Exception
@@ -493,6 +495,7 @@ Partial Public Class DynamicNewsV2
                 _FilterString = .FilterText
 
             End If
+            .Dispose()
 
 
         End With
