@@ -253,6 +253,7 @@ Public Class DynamicWeather
             ' position is still unknown, no request is made.
             watcher.TryStart(False, TimeSpan.FromMilliseconds(3000))
             Dim coord As GeoCoordinate = watcher.Position.Location
+            watcher.Dispose()
             If coord.IsUnknown <> True Then
                 LogMessageToFile(String.Format("Lat: {0}, Long: {1}", coord.Latitude, coord.Longitude))
                 Dim client As WebClient = New WebClient()
@@ -267,7 +268,7 @@ Public Class DynamicWeather
                     client.Credentials = WebProxy.GetDefaultProxy().Credentials
                 Catch
                 End Try
-                Dim reqstring As String = "https://query.yahooapis.com/v1/public/yql?q=SELECT%20*%20FROM%20geo.places%20WHERE%20text%3D%22(" & coord.Latitude & "%2C" & coord.Longitude & ")%22&format=xml&env=store%3A%2F%2Fdatatables.org%2Falltableswithkeys"
+                Dim reqstring As String = "https://query.yahooapis.com/v1/public/yql?q=SELECT%20*%20FROM%20geo.places%20WHERE%20text%3D%22(" & coord.Latitude.ToString(System.Globalization.CultureInfo.InvariantCulture) & "%2C" & coord.Longitude.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")%22&format=xml&env=store%3A%2F%2Fdatatables.org%2Falltableswithkeys"
                 Dim baos As Byte() = client.DownloadData(reqstring)
                 Dim stream As MemoryStream = New MemoryStream(baos)
                 Dim dataSet As System.Data.DataSet = New System.Data.DataSet()
@@ -390,7 +391,7 @@ Public Class DynamicWeather
                 If _SortAD1 = "D" Then
                     ConnectionOptions.ComboBoxSortAD1.SelectedIndex = 1
                 Else
-                    ConnectionOptions.ComboBoxSortAD1.SelectedItem = 0
+                    ConnectionOptions.ComboBoxSortAD1.SelectedIndex = 0
                 End If
             End If
 
@@ -398,7 +399,7 @@ Public Class DynamicWeather
                 If _SortAD2 = "D" Then
                     ConnectionOptions.ComboBoxSortAD2.SelectedIndex = 1
                 Else
-                    ConnectionOptions.ComboBoxSortAD2.SelectedItem = 0
+                    ConnectionOptions.ComboBoxSortAD2.SelectedIndex = 0
                 End If
             End If
 
@@ -406,7 +407,7 @@ Public Class DynamicWeather
                 If _SortAD3 = "D" Then
                     ConnectionOptions.ComboBoxSortAD3.SelectedIndex = 1
                 Else
-                    ConnectionOptions.ComboBoxSortAD3.SelectedItem = 0
+                    ConnectionOptions.ComboBoxSortAD3.SelectedIndex = 0
                 End If
             End If
 
@@ -451,6 +452,7 @@ Public Class DynamicWeather
             _FilterString = ConnectionOptions.FilterText
 
         End If
+        ConnectionOptions.Dispose()
 
     End Sub
 
