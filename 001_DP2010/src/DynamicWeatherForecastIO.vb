@@ -672,21 +672,21 @@ Public Class DynamicWeatherForecastIO
                 If _SortAD1 = "D" Then
                     _form.ComboBoxSortAD1.SelectedIndex = 1
                 Else
-                    _form.ComboBoxSortAD1.SelectedItem = 0
+                    _form.ComboBoxSortAD1.SelectedIndex = 0
                 End If
             End If
             If Not _SortAD2 Is Nothing Then
                 If _SortAD2 = "D" Then
                     _form.ComboBoxSortAD2.SelectedIndex = 1
                 Else
-                    _form.ComboBoxSortAD2.SelectedItem = 0
+                    _form.ComboBoxSortAD2.SelectedIndex = 0
                 End If
             End If
             If Not _SortAD3 Is Nothing Then
                 If _SortAD3 = "D" Then
                     _form.ComboBoxSortAD3.SelectedIndex = 1
                 Else
-                    _form.ComboBoxSortAD3.SelectedItem = 0
+                    _form.ComboBoxSortAD3.SelectedIndex = 0
                 End If
             End If
 
