@@ -4,7 +4,7 @@ Imports System
 Imports System.Windows.Forms
 Imports System.Data.OleDb
 
-Partial Public Class Globals
+Partial Class Globals
 
     ''' <summary>
     ''' Handles Shutdown and does nothing, so nothing is released here.
