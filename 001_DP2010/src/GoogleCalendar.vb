@@ -247,7 +247,7 @@ Public Class GoogleCalendar
             ' On success the cursor is not reset here, because the dialog closes right after.
             Cursor.Current = Cursors.WaitCursor
             UseWaitCursor = True
-            Dim GoogleCalendarConnection As GoogleCalendarConnection = New GoogleCalendarConnection(GoogleCalendarConnectionString)
+            Using GoogleCalendarConnection As GoogleCalendarConnection = New GoogleCalendarConnection(GoogleCalendarConnectionString)
             GoogleCalendarConnection.RuntimeLicense = "YOUR_CDATA_RUNTIME_LICENSE"
             GoogleCalendarConnection.Open()
 
@@ -270,6 +270,7 @@ Public Class GoogleCalendar
             Else
                 retval = False
             End If
+            End Using
         Catch ex As Exception
             Cursor.Current = Cursors.Default
             UseWaitCursor = False
@@ -289,6 +290,15 @@ Public Class GoogleCalendar
         ConnectionOptions.RemoveHTML = _RemoveHTML
         ConnectionOptions.RemoveLineFeeds = _RemoveLinefeeds
         ConnectionOptions.SortData = _SortData
+        ConnectionOptions.SpecialRowSelection = _SpecialRowSelection
+        ConnectionOptions.RowSelectionStartPosition = _RowSelectionStartPosition
+        ConnectionOptions.RowSelectionNumberOfRows = _RowSelectionNumberOfRows
+        ConnectionOptions.SpecialColumnSelection = _SpecialColumnSelection
+        ConnectionOptions.ColumnSelection = _ColumnSelection
+        ConnectionOptions.ColumnsRightToLeft = _ColumnsRightToLeft
+        ConnectionOptions.RandomizeRows = _RandomizeRows
+        ConnectionOptions.Filter = _FilterData
+        ConnectionOptions.FilterText = _FilterString
 
         Try
             Cursor = Cursors.WaitCursor
@@ -299,15 +309,6 @@ Public Class GoogleCalendar
             dp.MinDays = MinDays
             dp.MaxDays = MaxDays
             ConnectionOptions.Columns = dp.Columns()
-            ConnectionOptions.SpecialRowSelection = _SpecialRowSelection
-            ConnectionOptions.RowSelectionStartPosition = _RowSelectionStartPosition
-            ConnectionOptions.RowSelectionNumberOfRows = _RowSelectionNumberOfRows
-            ConnectionOptions.SpecialColumnSelection = _SpecialColumnSelection
-            ConnectionOptions.ColumnSelection = _ColumnSelection
-            ConnectionOptions.ColumnsRightToLeft = _ColumnsRightToLeft
-            ConnectionOptions.RandomizeRows = _RandomizeRows
-            ConnectionOptions.Filter = _FilterData
-            ConnectionOptions.FilterText = _FilterString
             ConnectionOptions.DataTable = dp.GetData
             ' Connection options
             If Not _SortColumn1 Is Nothing Then
@@ -332,25 +333,31 @@ Public Class GoogleCalendar
                 If _SortAD1 = "D" Then
                     ConnectionOptions.ComboBoxSortAD1.SelectedIndex = 1
                 Else
-                    ConnectionOptions.ComboBoxSortAD1.SelectedItem = 0
+                    ConnectionOptions.ComboBoxSortAD1.SelectedIndex = 0
                 End If
             End If
             If Not _SortAD2 Is Nothing Then
                 If _SortAD2 = "D" Then
                     ConnectionOptions.ComboBoxSortAD2.SelectedIndex = 1
                 Else
-                    ConnectionOptions.ComboBoxSortAD2.SelectedItem = 0
+                    ConnectionOptions.ComboBoxSortAD2.SelectedIndex = 0
                 End If
             End If
             If Not _SortAD3 Is Nothing Then
                 If _SortAD3 = "D" Then
                     ConnectionOptions.ComboBoxSortAD3.SelectedIndex = 1
                 Else
-                    ConnectionOptions.ComboBoxSortAD3.SelectedItem = 0
+                    ConnectionOptions.ComboBoxSortAD3.SelectedIndex = 0
                 End If
             End If
         Catch ex As Exception
-            'Be silent if failed - columns will be empty
+            'Be silent if failed - columns will be empty; the saved sort is still handed over
+            ConnectionOptions.SortColumn1 = _SortColumn1
+            ConnectionOptions.SortColumn2 = _SortColumn2
+            ConnectionOptions.SortColumn3 = _SortColumn3
+            ConnectionOptions.SortAD1 = _SortAD1
+            ConnectionOptions.SortAD2 = _SortAD2
+            ConnectionOptions.SortAD3 = _SortAD3
         Finally
             Cursor = Cursors.Default
         End Try
@@ -428,7 +435,7 @@ Public Class GoogleCalendar
             ' entries.
             ComboBoxCalendars.Items.Clear()
             Dim ConnectionString As String = GoogleCalendarConnectionString()
-            Dim GoogleCalendarConnection As GoogleCalendarConnection = New GoogleCalendarConnection(ConnectionString)
+            Using GoogleCalendarConnection As GoogleCalendarConnection = New GoogleCalendarConnection(ConnectionString)
             GoogleCalendarConnection.RuntimeLicense = "YOUR_CDATA_RUNTIME_LICENSE"
             GoogleCalendarConnection.Open()
 
@@ -460,6 +467,7 @@ Public Class GoogleCalendar
             If ComboBoxCalendars.SelectedIndex = -1 Then
                 ComboBoxCalendars.SelectedIndex = 0
             End If
+            End Using
         Catch ex As Exception
             MsgBox("Failed to get a list of calendars: " & ex.Message, vbExclamation + vbOKOnly, "DataPoint Standard")
         End Try
