@@ -200,7 +200,7 @@ Public Class GoogleSheets
             ' duplicating names.
             ComboBoxSpreadsheets.Items.Clear()
 
-            Dim conn As New CData.GoogleSheets.GoogleSheetsConnection(GoogleSheetsConnectionString())
+            Using conn As New CData.GoogleSheets.GoogleSheetsConnection(GoogleSheetsConnectionString())
             conn.RuntimeLicense = "YOUR_CDATA_RUNTIME_LICENSE"
             conn.Open()
 
@@ -223,6 +223,7 @@ Public Class GoogleSheets
                 If Not ComboBoxSpreadsheets.Items.Contains(currentTableName) Then ComboBoxSpreadsheets.Items.Add(currentTableName)
 
             Next
+            End Using
 
             If ComboBoxSpreadsheets.Items.Count > 0 Then
                 ' The first item is preselected; Bind may replace this with the stored
@@ -367,6 +368,15 @@ Public Class GoogleSheets
         co.RemoveHTML = _RemoveHTML
         co.RemoveLineFeeds = _RemoveLinefeeds
         co.SortData = _SortData
+        co.SpecialRowSelection = _SpecialRowSelection
+        co.RowSelectionStartPosition = _RowSelectionStartPosition
+        co.RowSelectionNumberOfRows = _RowSelectionNumberOfRows
+        co.SpecialColumnSelection = _SpecialColumnSelection
+        co.ColumnSelection = _ColumnSelection
+        co.ColumnsRightToLeft = _ColumnsRightToLeft
+        co.RandomizeRows = _Randomize
+        co.Filter = _FilterData
+        co.FilterText = _FilterString
 
         Try
             Me.Cursor = Cursors.WaitCursor
@@ -376,15 +386,6 @@ Public Class GoogleSheets
             dp.Range = Range
 
             co.Columns = dp.Columns()
-            co.SpecialRowSelection = _SpecialRowSelection
-            co.RowSelectionStartPosition = _RowSelectionStartPosition
-            co.RowSelectionNumberOfRows = _RowSelectionNumberOfRows
-            co.SpecialColumnSelection = _SpecialColumnSelection
-            co.ColumnSelection = _ColumnSelection
-            co.ColumnsRightToLeft = _ColumnsRightToLeft
-            co.RandomizeRows = _Randomize
-            co.Filter = _FilterData
-            co.FilterText = _FilterString
 
             co.DataTable = dp.GetData()
 
@@ -411,25 +412,32 @@ Public Class GoogleSheets
                 If _SortAD1 = "D" Then
                     co.ComboBoxSortAD1.SelectedIndex = 1
                 Else
-                    co.ComboBoxSortAD1.SelectedItem = 0
+                    co.ComboBoxSortAD1.SelectedIndex = 0
                 End If
             End If
             If _SortAD2 IsNot Nothing Then
                 If _SortAD2 = "D" Then
                     co.ComboBoxSortAD2.SelectedIndex = 1
                 Else
-                    co.ComboBoxSortAD2.SelectedItem = 0
+                    co.ComboBoxSortAD2.SelectedIndex = 0
                 End If
             End If
             If _SortAD3 IsNot Nothing Then
                 If _SortAD3 = "D" Then
                     co.ComboBoxSortAD3.SelectedIndex = 1
                 Else
-                    co.ComboBoxSortAD3.SelectedItem = 0
+                    co.ComboBoxSortAD3.SelectedIndex = 0
                 End If
             End If
 
         Catch
+            ' Without columns the saved sort is still handed over, so OK keeps it.
+            co.SortColumn1 = _SortColumn1
+            co.SortColumn2 = _SortColumn2
+            co.SortColumn3 = _SortColumn3
+            co.SortAD1 = _SortAD1
+            co.SortAD2 = _SortAD2
+            co.SortAD3 = _SortAD3
         Finally
             Me.Cursor = Cursors.Default
         End Try
@@ -539,6 +547,7 @@ Public Class GoogleSheets
                 maxWidth = newWidth
             End If
         Next
+        g.Dispose()
         senderComboBox.DropDownWidth = maxWidth
     End Sub
 End Class
