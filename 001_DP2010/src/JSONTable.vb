@@ -276,7 +276,7 @@ Public Class JSONTable
                             LogMessageToFile("File 2 post data 1 ")
                             Dim request As WebRequest = WebRequest.Create(sFile)
                             Dim data As Byte() = Nothing
-                            If _PostData <> "" Then data = Encoding.ASCII.GetBytes(_PostData)
+                            If _PostData <> "" Then data = Encoding.UTF8.GetBytes(_PostData)
                             LogMessageToFile("File 2 post data 2 ")
                             request.Method = "POST"
                             request.ContentType = "application/json"
@@ -302,7 +302,7 @@ Public Class JSONTable
                                 End Using
                             End If
 
-                            Dim response = CType(request.GetResponse(), HttpWebResponse)
+                            Using response = CType(request.GetResponse(), HttpWebResponse)
                             LogMessageToFile("File 2 post data 6 ")
                             If response.StatusCode = HttpStatusCode.OK Then
                                 LogMessageToFile("File 2 post data 7 ")
@@ -316,6 +316,7 @@ Public Class JSONTable
                                 LogMessageToFile("File 2 post data 9 ")
                                 LogMessageToFile("JSON error: " & response.StatusDescription.ToString())
                             End If
+                            End Using
 
 
                     End Select
@@ -430,6 +431,21 @@ Public Class JSONTable
             .RemoveHTML = _RemoveHTML
             .RemoveLineFeeds = _RemoveLinefeeds
             .SortData = _SortData
+            .SortColumn1 = _SortColumn1
+            .SortColumn2 = _SortColumn2
+            .SortColumn3 = _SortColumn3
+            .SortAD1 = _SortAD1
+            .SortAD2 = _SortAD2
+            .SortAD3 = _SortAD3
+            .SpecialRowSelection = _SpecialRowSelection
+            .RowSelectionStartPosition = _RowSelectionStartPosition
+            .RowSelectionNumberOfRows = _RowSelectionNumberOfRows
+            .SpecialColumnSelection = _SpecialColumnSelection
+            .ColumnSelection = _ColumnSelection
+            .ColumnsRightToLeft = _ColumnsRightToLeft
+            .RandomizeRows = _Randomize
+            .Filter = _FilterData
+            .FilterText = _FilterString
             Try
 
                 Me.Cursor = Cursors.WaitCursor
@@ -457,34 +473,23 @@ Public Class JSONTable
                             If _SortAD1 = "D" Then
                                 .ComboBoxSortAD1.SelectedIndex = 1
                             Else
-                                .ComboBoxSortAD1.SelectedItem = 0
+                                .ComboBoxSortAD1.SelectedIndex = 0
                             End If
                         End If
                         If _SortAD2 IsNot Nothing Then
                             If _SortAD2 = "D" Then
                                 .ComboBoxSortAD2.SelectedIndex = 1
                             Else
-                                .ComboBoxSortAD2.SelectedItem = 0
+                                .ComboBoxSortAD2.SelectedIndex = 0
                             End If
                         End If
                         If _SortAD3 IsNot Nothing Then
                             If _SortAD3 = "D" Then
                                 .ComboBoxSortAD3.SelectedIndex = 1
                             Else
-                                .ComboBoxSortAD3.SelectedItem = 0
+                                .ComboBoxSortAD3.SelectedIndex = 0
                             End If
                         End If
-
-                        .SpecialRowSelection = _SpecialRowSelection
-                        .RowSelectionStartPosition = _RowSelectionStartPosition
-                        .RowSelectionNumberOfRows = _RowSelectionNumberOfRows
-                        .SpecialColumnSelection = _SpecialColumnSelection
-                        .ColumnSelection = _ColumnSelection
-                        .ColumnsRightToLeft = _ColumnsRightToLeft
-                        .RandomizeRows = _Randomize
-                        .RandomizeRows = _Randomize
-                        .Filter = _FilterData
-                        .FilterText = _FilterString
 
 
 
