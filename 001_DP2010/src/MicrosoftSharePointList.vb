@@ -315,8 +315,7 @@ Public Class MicrosoftSharePointList
             f.SortData = Me._SortData
 
             ' If fetching fails, the error is only logged and the options dialog still opens. The
-            ' sort columns and directions are then left unrestored, along with any option not yet
-            ' copied.
+            ' sort columns and directions are then handed over as saved.
             Try
                 Me.Cursor = Cursors.WaitCursor
 
@@ -387,6 +386,12 @@ Public Class MicrosoftSharePointList
                 End If
             Catch ex As Exception
                 LogMessageToFile(ex.Message)
+                f.SortColumn1 = Me._SortColumn1
+                f.SortColumn2 = Me._SortColumn2
+                f.SortColumn3 = Me._SortColumn3
+                f.SortAD1 = Me._SortAD1
+                f.SortAD2 = Me._SortAD2
+                f.SortAD3 = Me._SortAD3
             Finally
                 ' The wait cursor is reset even when fetching the data throws.
                 Me.Cursor = Cursors.Default
