@@ -293,7 +293,7 @@ Public Class OpenConnections
 
                         If control IsNot Nothing Then
 
-                            Dim lbl As Label = CType(TableLayoutPanelDataConnections.GetControlFromPosition(0, i), Label)
+                            Dim lbl As Label = CType(TableLayoutPanelDataConnections.GetControlFromPosition(0, rowcount), Label)
                             Dim now As Long = Date.Now.Ticks
                             ' The Tag holds the time the label was created when the rows were
                             ' built, so the time shown is measured from then, not from when the
