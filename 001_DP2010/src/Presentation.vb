@@ -1305,13 +1305,6 @@ Public Class Presentation
 
                             Dim newShape As PowerPoint.Shape
                             newShape = Slide.Shapes.AddShape(Core.MsoAutoShapeType.msoShapeRectangle, Shape.Left, Shape.Top, Shape.Width, Shape.Height)
-                            If PicturePath <> String.Empty Then
-                                Try
-                                    Shape.Fill.UserPicture(PicturePath)
-                                Catch ex As Exception
-
-                                End Try
-                            End If
 
                             'Copy the shape tags to the new shape
                             For i As Integer = 1 To Shape.Tags.Count
@@ -1328,6 +1321,15 @@ Public Class Presentation
                                 newShape.Apply()
                             Catch
                             End Try
+                            ' The picture goes in after Apply, which would otherwise overwrite the new
+                            ' shape's fill with the linked picture's own.
+                            If PicturePath <> String.Empty Then
+                                Try
+                                    newShape.Fill.UserPicture(PicturePath)
+                                Catch ex As Exception
+
+                                End Try
+                            End If
                             Try
                                 Shape.PickupAnimation()
                                 newShape.ApplyAnimation()
