@@ -183,7 +183,7 @@ Public Class PresentationInspect
                 End If
 
                 If sndShape IsNot Nothing Then
-                    pptn.BackColor = sndShape.BackColor
+                    If Type = enumType.Information Then pptn.BackColor = sndShape.BackColor
                     pptn.ForeColor = sndShape.ForeColor
                     sndShape.Nodes.Add(pptn)
                 End If
@@ -236,7 +236,7 @@ Public Class PresentationInspect
             End If
 
             If sndDataConnection IsNot Nothing Then
-                pptn.BackColor = sndDataConnection.BackColor
+                If Type = enumType.Information Then pptn.BackColor = sndDataConnection.BackColor
                 pptn.ForeColor = sndDataConnection.ForeColor
                 sndDataConnection.Nodes.Add(pptn)
             End If
@@ -633,7 +633,7 @@ exitError:
             Me.Cursor = Cursors.[Default]
             Me.TreeViewInspectOutput.Visible = True
             LogMessage(enumLevel.[Empty], 0, enumType.[Information], "")
-            LogMessage(enumLevel.[Empty], 0, enumType.[Error], "Inspection error: " & ex.Message)
+            LogMessage(enumLevel.[Presentation], 0, enumType.[Error], "Inspection error: " & ex.Message)
         Finally
 
             ' The cursor and wait mode are cleared in Finally, so they are reset whether the walk
