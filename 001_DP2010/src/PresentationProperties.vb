@@ -197,7 +197,7 @@ Public Class PresentationProperties
                 Next
 
                 'delete all DataPoint tags on slide master shapes
-                If presentation.HasTitleMaster Then
+                If presentation.SlideMaster IsNot Nothing Then
                     For Each shape As Microsoft.Office.Interop.PowerPoint.Shape In presentation.SlideMaster.Shapes
                         For i As Integer = shape.Tags.Count To 1 Step -1
                             Dim tagname As String
@@ -293,7 +293,7 @@ Public Class PresentationProperties
     Private Sub ButtonVariables_Click(sender As Object, e As EventArgs) Handles ButtonVariables.Click
         Try
 
-            Dim f As New PresentationVariables
+            Using f As New PresentationVariables
             f.Variables = _Variables
             f.AutoOpenVariables = _AutoOpenVariables
 
@@ -313,6 +313,7 @@ Public Class PresentationProperties
                 End Try
 
             End If
+            End Using
 
         Catch ex As Exception
 
