@@ -12,7 +12,7 @@ Public Class PresentationVariables
                 ' Appending "" turns a DBNull name into an empty string, so rows without a name
                 ' are dropped.
                 If row(0) & "" <> "" Then
-                    col.Add(row(0), row(1))
+                    col.Add(row(0), row(1) & "")
                 End If
             Next
             Return col
@@ -146,8 +146,14 @@ Public Class PresentationVariables
             row(0) = NewName()
             row(1) = "New value"
             dt.Rows.Add(row)
-            ' This assumes the grid rows are in the same order as the table rows.
-            DataGridViewVariables.CurrentCell = DataGridViewVariables.Rows(dt.Rows.Count - 1).Cells(0)
+            ' The grid row bound to the new table row is found, because a sorted grid may show it anywhere.
+            For Each gr As DataGridViewRow In DataGridViewVariables.Rows
+                Dim v As DataRowView = TryCast(gr.DataBoundItem, DataRowView)
+                If v IsNot Nothing AndAlso v.Row Is row Then
+                    DataGridViewVariables.CurrentCell = gr.Cells(0)
+                    Exit For
+                End If
+            Next
         Catch ex As Exception
 
         End Try
