@@ -238,6 +238,7 @@ Public Class RSSFeed
 					_ATOM.Proxy.User = Me.ProxyUsername
 					_ATOM.Proxy.Password = Me.ProxyPassword
 				Catch
+					Throw
 				End Try
 
 			End If
@@ -252,6 +253,8 @@ Public Class RSSFeed
 				If ex.Message.ToLower.Contains("atom") Then
 					_ATOM.Config("UserAgent=" & My.Application.Info.ProductName)
 					_ATOM.GetFeed(Me.URL)
+				Else
+					Throw
 				End If
 			End Try
 
@@ -309,8 +312,11 @@ Public Class RSSFeed
 					RssDataConnection.Type = enumConnectionTypes.RSSFeed
 					RssDataConnection.RSSFeed.URL = Me.URL
 
-					Dim RssDataTable As DataTable
-					RssDataTable = RssDataConnection.GetData()
+					Dim RssDataTable As DataTable = Nothing
+					Try
+						RssDataTable = RssDataConnection.GetData()
+					Catch
+					End Try
 
 					If RssDataTable IsNot Nothing Then
 						For Each Column As DataColumn In RssDataTable.Columns
@@ -337,21 +343,21 @@ Public Class RSSFeed
 					If _SortAD1 = "D" Then
 						ConnectionOptions.ComboBoxSortAD1.SelectedIndex = 1
 					Else
-						ConnectionOptions.ComboBoxSortAD1.SelectedItem = 0
+						ConnectionOptions.ComboBoxSortAD1.SelectedIndex = 0
 					End If
 				End If
 				If _SortAD2 IsNot Nothing Then
 					If _SortAD2 = "D" Then
 						ConnectionOptions.ComboBoxSortAD2.SelectedIndex = 1
 					Else
-						ConnectionOptions.ComboBoxSortAD2.SelectedItem = 0
+						ConnectionOptions.ComboBoxSortAD2.SelectedIndex = 0
 					End If
 				End If
 				If _SortAD3 IsNot Nothing Then
 					If _SortAD3 = "D" Then
 						ConnectionOptions.ComboBoxSortAD3.SelectedIndex = 1
 					Else
-						ConnectionOptions.ComboBoxSortAD3.SelectedItem = 0
+						ConnectionOptions.ComboBoxSortAD3.SelectedIndex = 0
 					End If
 				End If
 
