@@ -183,6 +183,7 @@ Public Class Audio
                     Dim CurrentPath As String = CStr(ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEAUDIO VALUE"))
                     If CurrentPath <> NewPath Then
                         LogMessageToFile("Audio " & _Shape.Name & " apply: " & CurrentPath & " becomes " & NewPath)
+                        Dim newShape As Shape = Nothing
                         Try
                             Dim pptSlide As Microsoft.Office.Interop.PowerPoint.Slide = DirectCast(_Shape.Parent, Microsoft.Office.Interop.PowerPoint.Slide)
                             ' Geometry is read before the old shape is deleted and rounded to
@@ -193,7 +194,7 @@ Public Class Audio
                             Dim height As Integer = CInt(_Shape.Height)
 
                             ' Inserted as a linked file, not embedded in the presentation.
-                            Dim newShape As Shape = pptSlide.Shapes.AddMediaObject2(NewPath, Core.MsoTriState.msoTrue, Core.MsoTriState.msoFalse, left, top, width, height)
+                            newShape = pptSlide.Shapes.AddMediaObject2(NewPath, Core.MsoTriState.msoTrue, Core.MsoTriState.msoFalse, left, top, width, height)
 
                             ' Tags are 1-based. All tags, including the path tag, are copied
                             ' before the old shape is deleted.
@@ -224,6 +225,12 @@ Public Class Audio
                             ' If AddMediaObject2 fails, the old shape and its tag stay, so the
                             ' next Apply tries again.
                             LogMessageToFile("Failed to update source of " & _Shape.Name & " apply: " & ex.Message)
+                            If newShape IsNot Nothing AndAlso newShape IsNot _Shape Then
+                                Try
+                                    newShape.Delete()
+                                Catch
+                                End Try
+                            End If
                         End Try
                     End If
                 End If
@@ -286,9 +293,8 @@ Public Class Audio
                                     _ScrollPosition = 0
                                     If _tmr IsNot Nothing Then _tmr.Interval = _ScrollTime
                                 End If
-                                ' Leaves the property on the first match, so the Apply below runs
-                                ' only when no connection has this ID.
-                                Exit Property
+                                ' Leaves the loop on the first match; the Apply below then runs.
+                                Exit For
                             End If
                         Next SD
                         Apply()
