@@ -150,6 +150,7 @@ Partial Public Class Chart
                         Catch ex As Exception
                             ' A failing row is logged and the remaining rows are still filled.
                             modFunctions.LogMessageToFile("Chart " & _Shape.Name & " update cell error: " & ex.Message)
+                            StartRowData = StartRowData + 1
                         End Try
 
                     Next
@@ -157,12 +158,12 @@ Partial Public Class Chart
                     modFunctions.LogMessageToFile("Chart Apply scrolling ")
                     ' Sheet rows StartRow to StartRow+_ScrollSize-1 show one page. For example,
                     ' with StartRow 2, _ScrollSize 5 and _ScrollPosition 10, rows 2 to 6 take data
-                    ' rows 11 to 15 (zero-based).
+                    ' rows 10 to 14 (zero-based).
                     For RowPosition As Integer = StartRow To StartRow + _ScrollSize - 1
                         ' This keeps the data index within range. The index
-                        ' RowPosition-1+_ScrollPosition is at most Rows.Count-1.
-                        If RowPosition + _ScrollPosition <= _DataTable.Rows.Count Then
-                            Dim dr As DataRow = _DataTable.Rows(RowPosition - 1 + _ScrollPosition)
+                        ' RowPosition-StartRow+_ScrollPosition is at most Rows.Count-1.
+                        If RowPosition - StartRow + _ScrollPosition < _DataTable.Rows.Count Then
+                            Dim dr As DataRow = _DataTable.Rows(RowPosition - StartRow + _ScrollPosition)
                             Try
                                 Dim StartColumnData As Integer = StartColumn
                                 For Each dc As DataColumn In _DataTable.Columns
@@ -207,14 +208,14 @@ Partial Public Class Chart
                             Dim StartColumnData As Integer = StartColumn
                             For Each dc As DataColumn In _DataTable.Columns
                                 If Not (RowPosition = 1 And StartColumnData = 1) Then
-                                    If ws.Cells(RowPosition, StartColumnData).value <> "" Then
+                                    If CStr(ws.Cells(RowPosition, StartColumnData).value) <> "" Then
                                         DidChangeData = True
                                         ws.Cells(RowPosition, StartColumnData).value = ""
                                     End If
-                                    StartColumnData = StartColumnData + 1
-                                    If StartColumnData > ws.Columns.Count Then
-                                        Exit For
-                                    End If
+                                End If
+                                StartColumnData = StartColumnData + 1
+                                If StartColumnData > ws.Columns.Count Then
+                                    Exit For
                                 End If
                             Next
                         End If
@@ -225,10 +226,11 @@ Partial Public Class Chart
                 If DidChangeData Then
                     modFunctions.LogMessageToFile("Chart " & _Shape.Name & " apply: new data values applied on datasheet")
                 End If
-                ' The range always starts at A1 and covers the start offset plus the table. For
+                ' The range always starts at A1 and covers the start offset plus the table, or one
+                ' page of it when scrolling. For
                 ' example, 10 rows with _StartFillingRowsAt 2 and 3 columns with
                 ' _StartFillingColumnsAt 1 give A1:C11.
-                Dim r = ws.Range(ws.Cells(1, 1), ws.Cells(_DataTable.Rows.Count + _StartFillingRowsAt - 1, _DataTable.Columns.Count + _StartFillingColumnsAt - 1))
+                Dim r = ws.Range(ws.Cells(1, 1), ws.Cells(If(_WillScroll, _ScrollSize, _DataTable.Rows.Count) + StartRow - 1, _DataTable.Columns.Count + StartColumn - 1))
                 modFunctions.LogMessageToFile("Chart " & _Shape.Name & " range: " & _DataTable.Rows.Count & " " & _StartFillingRowsAt & " " & _DataTable.Columns.Count & " " & _StartFillingColumnsAt)
                 modFunctions.LogMessageToFile("Chart " & _Shape.Name & " range: " & r.Address.ToString())
                 Dim UpdateSize As Boolean = False
