@@ -160,6 +160,7 @@ Partial Public Class Chart
                             ' A failing row is logged and the loop moves on to the next DataRow,
                             ' so one bad value does not abort the whole update.
                             LogMessageToFile("Chart " + _Shape.Name + " update cell error: " + ex.Message)
+                            rowIndex += 1
                         End Try
 
                     Next
@@ -169,12 +170,12 @@ Partial Public Class Chart
                     LogMessageToFile("Chart Apply scrolling ")
 
                     For rowIndex = xlStartRowCell To CInt(xlStartRowCell + _ScrollSize - 1)
-                        If rowIndex + _ScrollPosition <= _DataTable.Rows.Count Then
-                            ' Sheet row r shows data row index r - 1 + _ScrollPosition. With a
+                        If rowIndex - xlStartRowCell + _ScrollPosition < _DataTable.Rows.Count Then
+                            ' Sheet row r shows data row index r - start row + _ScrollPosition. With a
                             ' start row of 2, a scroll size of 3 and a position of 0, sheet rows 2
-                            ' to 4 read Rows(1) to Rows(3). The check on the line above keeps that
+                            ' to 4 read Rows(0) to Rows(2). The check on the line above keeps that
                             ' index below Rows.Count.
-                            Dim dr As DataRow = _DataTable.Rows(CInt(rowIndex - 1 + _ScrollPosition))
+                            Dim dr As DataRow = _DataTable.Rows(CInt(rowIndex - xlStartRowCell + _ScrollPosition))
                             Try
                                 columnIndex = xlStartColumnCell
                                 For Each column As DataColumn In _DataTable.Columns
@@ -235,7 +236,7 @@ Partial Public Class Chart
                                 ' blanked so stale values from an earlier scroll position do not
                                 ' stay on the chart.
                                 If Not (rowIndex = 1 And columnIndex = 1) Then
-                                    If xlWorksheet.Cells(rowIndex, columnIndex).value <> "" Then
+                                    If CStr(xlWorksheet.Cells(rowIndex, columnIndex).value) <> "" Then
                                         xlDataChanged = True
                                         xlWorksheet.Cells(rowIndex, columnIndex).value = ""
                                     End If
@@ -259,11 +260,11 @@ Partial Public Class Chart
                     LogMessageToFile("Chart " + _Shape.Name + " apply: new data values applied on datasheet")
                 End If
 
-                ' The source range always spans every DataTable row, even when scrolling, and uses
-                ' the raw start fields. With 10 rows, 3 columns, rows starting at 2 and columns at
+                ' The source range spans every DataTable row, or the window's rows when scrolling, and uses
+                ' the resolved start row and column. With 10 rows, 3 columns, rows starting at 2 and columns at
                 ' 1, it is A1:C11.
                 v = xlWorksheet.Range(xlWorksheet.Cells(1, 1), _
-                                                        xlWorksheet.Cells(_DataTable.Rows.Count + _StartFillingRowsAt - 1, _DataTable.Columns.Count + _StartFillingColumnsAt - 1))
+                                                        xlWorksheet.Cells(If(_WillScroll, _ScrollSize, _DataTable.Rows.Count) + xlStartRowCell - 1, _DataTable.Columns.Count + xlStartColumnCell - 1))
 
                 LogMessageToFile("Chart " + _Shape.Name + " range: " + CStr(_DataTable.Rows.Count) + " " + CStr(_StartFillingRowsAt) + " " + CStr(_DataTable.Columns.Count) + " " + CStr(_StartFillingColumnsAt))
                 LogMessageToFile("Chart " + _Shape.Name + " range: " + v.Address.ToString())
