@@ -31,6 +31,7 @@ Partial Public Class Chart
         Dim wb As Excel.Workbook = CType(theChart.ChartData.Workbook, Excel.Workbook)
         Dim sh As Excel.Worksheet = CType(wb.Worksheets(1), Excel.Worksheet)
         Dim r As Integer, c As Integer
+        Try
 
         If _AdjustNumberOfColumns Then
 
@@ -39,20 +40,20 @@ Partial Public Class Chart
             Dim maxcol As Integer = _DataTable.Columns.Count + (_StartFillingColumnsAt - 1)
             Dim curcol As Integer = _DataTable.Columns.Count + (_StartFillingColumnsAt - 1)
 
-            If maxcol > sh.Columns.Count Then
-                Do While ws.Columns.Count < curcol + (_StartFillingColumnsAt - 1)
+            If maxcol > theChart.SeriesCollection.Count Then
+                Do While theChart.SeriesCollection.Count < curcol
                     theChart.SeriesCollection.NewSeries()
-                    theChart.SeriesCollection(ws.Columns.Count).Name = "Contoso-" & CStr(ws.Columns.Count)
+                    theChart.SeriesCollection(theChart.SeriesCollection.Count).Name = "Contoso-" & CStr(theChart.SeriesCollection.Count)
                 Loop
             Else
                 ' Surplus series are deleted only when the sheet has a table; otherwise the series
                 ' count is left as it is.
                 If sh.ListObjects.Count > 0 Then
-                    Dim oTab As Object = ws.ListObjects(1)
+                    Dim oTab As Object = sh.ListObjects(1)
 
 
                     Do While theChart.SeriesCollection.Count > curcol
-                        theChart.SeriesCollection(oTab.Range.Columns.Count).Delete()
+                        theChart.SeriesCollection(theChart.SeriesCollection.Count).Delete()
                     Loop
                 End If
             End If
@@ -137,19 +138,20 @@ Partial Public Class Chart
 
                 Catch exrow As Exception
                     LogMessageToFile("Chart " & _Shape.Name & " update cell error: " & exrow.Message)
+                    r = r + 1
                 End Try
             Next
 
         Else
             LogMessageToFile("Chart Apply scrolling ")
 
-            ' The sheet shows a window of _ScrollSize rows. The guard keeps the index r - 1 +
+            ' The sheet shows a window of _ScrollSize rows. The guard keeps the index r - lastrow +
             ' _ScrollPosition below Rows.Count. For example, with lastrow 2 and _ScrollPosition 5,
-            ' sheet row 2 takes Rows(6).
+            ' sheet row 2 takes Rows(5).
             For r = lastrow To lastrow + _ScrollSize - 1
-                If r + _ScrollPosition <= _DataTable.Rows.Count Then
+                If r - lastrow + _ScrollPosition < _DataTable.Rows.Count Then
 
-                    Dim row As DataRow = _DataTable.Rows(r - 1 + _ScrollPosition)
+                    Dim row As DataRow = _DataTable.Rows(r - lastrow + _ScrollPosition)
 
                     Try
                         c = lastcolumn
@@ -202,7 +204,7 @@ Partial Public Class Chart
                     c = lastcolumn
                     For Each Col As DataColumn In _DataTable.Columns
                         If Not (r = 1 And c = 1) Then
-                            If sh.Cells(r, c).value <> "" Then
+                            If CStr(sh.Cells(r, c).value) <> "" Then
                                 x = True
                                 sh.Cells(r, c).value = ""
                             End If
@@ -230,9 +232,9 @@ Partial Public Class Chart
 
         End If
 
-        ' The range covers the whole table, not just the scroll window. For example, 10 rows
+        ' The range covers the whole table, or the scroll window when scrolling. For example, 10 rows
         ' starting at row 2 with 3 columns starting at column 1 give A1:C11.
-        Dim xs As Object = sh.Range(sh.Cells(1, 1), sh.Cells(_DataTable.Rows.Count + _StartFillingRowsAt - 1, _DataTable.Columns.Count + _StartFillingColumnsAt - 1))
+        Dim xs As Object = sh.Range(sh.Cells(1, 1), sh.Cells(If(_WillScroll, _ScrollSize, _DataTable.Rows.Count) + lastrow - 1, _DataTable.Columns.Count + lastcolumn - 1))
         LogMessageToFile("Chart " & _Shape.Name & " range: " & _DataTable.Rows.Count & " " & _StartFillingRowsAt & " " & _DataTable.Columns.Count & " " & _StartFillingColumnsAt)
 
         LogMessageToFile("Chart " & _Shape.Name & " range: " & xs.Address.ToString())
@@ -273,7 +275,9 @@ Partial Public Class Chart
 
         ' Closing with True saves the edits back into the chart. It must come after all cell
         ' writes and the resize.
-        wb.Close(True)
+        Finally
+            wb.Close(True)
+        End Try
 
         sh = Nothing
         wb = Nothing
@@ -314,6 +318,7 @@ Partial Public Class Chart
         ' The workbook is late bound as Object, so member calls are resolved at run time.
         Dim ws As Object = _Shape.Chart.ChartData.Workbook
         Dim sh As Object = ws.Worksheets(1)
+        Try
 
         Dim lastrow As Integer = 2
         Dim lastcolumn As Integer = 1
@@ -340,13 +345,14 @@ Partial Public Class Chart
                     If r > sh.Rows.Count Then Exit For
                 Catch exrow As Exception
                     LogMessageToFile("Chart " & _Shape.Name & " update cell error: " & exrow.Message)
+                    r += 1
                 End Try
             Next
         Else
             LogMessageToFile("Chart Apply scrolling ")
             For r = lastrow To lastrow + _ScrollSize - 1
-                If r + _ScrollPosition <= _DataTable.Rows.Count Then
-                    Dim row As DataRow = _DataTable.Rows(r - 1 + _ScrollPosition)
+                If r - lastrow + _ScrollPosition < _DataTable.Rows.Count Then
+                    Dim row As DataRow = _DataTable.Rows(r - lastrow + _ScrollPosition)
                     Try
                         Dim col As Integer = lastcolumn
                         ApplyData(row, sh, r, col)
@@ -358,7 +364,7 @@ Partial Public Class Chart
                     Dim c As Integer = lastcolumn
                     For Each Col As DataColumn In _DataTable.Columns
                         If Not (r = 1 And c = 1) Then
-                            If sh.Cells(r, c).value <> "" Then sh.Cells(r, c).value = ""
+                            If CStr(sh.Cells(r, c).value) <> "" Then sh.Cells(r, c).value = ""
                             c = c + 1
                             If c > sh.Columns.Count Then Exit For
                         End If
@@ -367,8 +373,10 @@ Partial Public Class Chart
             Next
         End If
 
-        ' Saves the written values into the chart before the redraw nudge.
+        ' Saves the written values into the chart before the redraw nudge, also after an error.
+        Finally
         ws.Close(True)
+        End Try
         sh = Nothing
         ws = Nothing
 
