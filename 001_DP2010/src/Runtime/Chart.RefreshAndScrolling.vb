@@ -151,7 +151,7 @@ Namespace Runtime
             End If
             While l <= lLoopMax - 1
                 c = iStartColumn
-                While c <= _DataTable.Columns.Count - 1
+                While c <= iStartColumn + _DataTable.Columns.Count - 1
                     ws.Cells(l, c).value = ""
                     c = c + 1
                 End While
