@@ -87,7 +87,7 @@ Namespace Runtime
                     If Me._AdjustNumberOfRows And Not Me._WillScroll Then
                         Dim newEndingRow As Integer = Me._DataTable.Rows.Count + (Me._StartFillingRowsAt - 1)
 
-                        Dim listobject_ = worksheet_.ListObjects(1)
+                        Dim listobject_ = If(worksheet_.ListObjects.Count > 0, worksheet_.ListObjects(1), Nothing)
 
                         ' Example: 10 table rows filled from row 2 end at sheet row 11.
                         rowOffset_EndingRow = Me._DataTable.Rows.Count + (Me._StartFillingRowsAt - 1)
@@ -103,11 +103,10 @@ Namespace Runtime
                         If Not (newEndingColumn > worksheet_.Columns.Count) AndAlso worksheet_.ListObjects.Count > 0 Then
                             Dim listobject_ = worksheet_.ListObjects(1)
                             ' The width is re-read on every pass, so one sheet column is deleted
-                            ' per pass. The column deleted is the one whose index equals the table
-                            ' width, which is the table's last column only when the table starts
-                            ' in column A.
-                            While listobject_.Range.Columns.Count > columnOffset_EndingColumn
-                                worksheet_.Columns(listobject_.Range.Columns.Count).Delete()
+                            ' per pass. The column deleted is the sheet column holding the table's
+                            ' last column.
+                            While listobject_.Range.Column + listobject_.Range.Columns.Count - 1 > columnOffset_EndingColumn
+                                worksheet_.Columns(listobject_.Range.Column + listobject_.Range.Columns.Count - 1).Delete()
                             End While
                         End If
                     End If
@@ -229,13 +228,13 @@ Namespace Runtime
                         For rowOffset = minScrollingCellOffset To maxScrollingCellOffset
                             ' This guarantees the zero-based index below stays under Rows.Count.
                             ' Sheet rows past the end of the table fall to the Else branch.
-                            If rowOffset + Me._ScrollPosition <= Me._DataTable.Rows.Count Then
+                            If rowOffset - applyRow + 1 + Me._ScrollPosition <= Me._DataTable.Rows.Count Then
                                 Dim row_ As DataRow
                                 ' The index depends on the sheet row as well as the scroll
                                 ' position. Example: with _StartFillingRowsAt 2 and
-                                ' _ScrollPosition 0, sheet row 2 shows Rows(1); with
-                                ' _ScrollPosition 3, it shows Rows(4).
-                                row_ = Me._DataTable.Rows(rowOffset - 1 + Me._ScrollPosition)
+                                ' _ScrollPosition 0, sheet row 2 shows Rows(0); with
+                                ' _ScrollPosition 3, it shows Rows(3).
+                                row_ = Me._DataTable.Rows(rowOffset - applyRow + Me._ScrollPosition)
                                 Dim columnOffset As Integer = applyColumn
                                 For Each column_ As DataColumn In Me._DataTable.Columns
 
@@ -288,7 +287,7 @@ Namespace Runtime
 
                                     applyValueToExcel = worksheet_.Cells(rowOffset, columnOffset)
 
-                                    If applyValueToExcel.value <> "" Then
+                                    If CStr(applyValueToExcel.value) <> "" Then
                                         dataChanged = True
                                         applyValueToExcel = worksheet_.Cells(rowOffset, columnOffset)
                                         applyValueToExcel.value = ""
