@@ -97,7 +97,7 @@ Partial Public Class Chart
                 Dim iColumnCount As Integer
                 If _AdjustNumberOfRows And _WillScroll = False Then
                     lRows = CInt(_DataTable.Rows.Count + (_StartFillingRowsAt - 1))
-                    listObject = xlWorksheet.ListObjects(1)
+                    listObject = If(xlWorksheet.ListObjects.Count > 0, xlWorksheet.ListObjects(1), Nothing)
                     Dim count As Integer = CInt(_DataTable.Rows.Count + (_StartFillingRowsAt - 1))
 
                 End If
@@ -110,11 +110,10 @@ Partial Public Class Chart
                     'then delete the extraneous columns
                     If lColumns <= xlWorksheet.Columns.Count AndAlso xlWorksheet.ListObjects.Count > 0 Then
                         listObject = xlWorksheet.ListObjects(1)
-                        ' Each pass deletes the whole sheet column whose index equals the table
-                        ' width. That is the table's last column only when the table begins in
-                        ' column A.
-                        While listObject.Range.Columns.Count > iColumnCount
-                            xlWorksheet.Columns(listObject.Range.Columns.Count).Delete()
+                        ' Each pass deletes the whole sheet column holding the table's last
+                        ' column.
+                        While listObject.Range.Column + listObject.Range.Columns.Count - 1 > iColumnCount
+                            xlWorksheet.Columns(listObject.Range.Column + listObject.Range.Columns.Count - 1).Delete()
                         End While
 
 
@@ -218,9 +217,9 @@ Partial Public Class Chart
 
                     'handle scrolling here
                     For r = rowfactor To (rowfactor + _ScrollSize) - 1
-                        If r + _ScrollPosition <= _DataTable.Rows.Count Then
+                        If r - rowfactor + 1 + _ScrollPosition <= _DataTable.Rows.Count Then
                             Dim row As System.Data.DataRow
-                            row = _DataTable.Rows(r - 1 + _ScrollPosition)
+                            row = _DataTable.Rows(r - rowfactor + _ScrollPosition)
                             c = colfactor
                             For Each col As System.Data.DataColumn In _DataTable.Columns
 
@@ -262,7 +261,7 @@ Partial Public Class Chart
                             c = colfactor
                             For Each col As System.Data.DataColumn In _DataTable.Columns
 
-                                If xlWorksheet.Cells(r, c).value <> "" Then
+                                If CStr(xlWorksheet.Cells(r, c).value) <> "" Then
                                     datacheck = True
 
                                     'blank the contents of this cell to eliminate old data
@@ -287,9 +286,9 @@ Partial Public Class Chart
 
                 If _AdjustNumberOfRows Or _AdjustNumberOfColumns Then
                     ' The range runs from A1 to the last filled cell. For example, 10 rows from
-                    ' row 2 and 3 columns from column 2 give A1:D11. It always counts every
-                    ' DataTable row, even when scrolling.
-                    Dim range As Object = xlWorksheet.Range(xlWorksheet.Cells(1, 1), xlWorksheet.Cells(_DataTable.Rows.Count + _StartFillingRowsAt - 1, _DataTable.Columns.Count + _StartFillingColumnsAt - 1))
+                    ' row 2 and 3 columns from column 2 give A1:D11. When scrolling it counts the
+                    ' window's rows only.
+                    Dim range As Object = xlWorksheet.Range(xlWorksheet.Cells(1, 1), xlWorksheet.Cells(If(_WillScroll, _ScrollSize, _DataTable.Rows.Count) + rowfactor - 1, _DataTable.Columns.Count + colfactor - 1))
 
                     LogMessageToFile("Chart " & _Shape.Name & " range: " & _DataTable.Rows.Count & " " & _StartFillingRowsAt & " " & _DataTable.Columns.Count & " " & _StartFillingColumnsAt)
                     LogMessageToFile("Chart " & _Shape.Name & " range: " & range.Address.ToString())
