@@ -124,6 +124,7 @@ Partial Public Class Chart
             End Try
 
             Try
+            Try
                 LogMessageToFile(">>> Chart Apply 6" & _Shape.Name)
 
                 XlsSheet = XlsApp.Worksheets(1)
@@ -176,17 +177,17 @@ Partial Public Class Chart
                 AdjustedNumberOfColumns = _DataTable.Columns.Count + (_StartFillingColumnsAt - 1)
                 AdjustedNumberOfColumns = _DataTable.Columns.Count + (_StartFillingColumnsAt - 1)
 
-                ' Trimming needs at least one table on the sheet and a target width that fits the
-                ' sheet. For example, 3 data columns with _StartFillingColumnsAt 2 give a width of
+                ' Trimming needs at least one table on the sheet and a target column that fits the
+                ' sheet. For example, 3 data columns with _StartFillingColumnsAt 2 give column
                 ' 4.
                 If Not (AdjustedNumberOfColumns > XlsSheet.Columns.Count) AndAlso XlsSheet.ListObjects.Count > 0 Then
                     ListObject = XlsSheet.ListObjects(1)
                     LogMessageToFile(">>> Chart Apply 6h" & _Shape.Name)
 
-                    ' The sheet column at the table's current width is deleted until the table is
-                    ' no wider than the target width.
-                    Do While ListObject.Range.Columns.Count > AdjustedNumberOfColumns
-                        XlsSheet.Columns(ListObject.Range.Columns.Count).Delete()
+                    ' The sheet column holding the table's last column is deleted until the table
+                    ' ends at the target column.
+                    Do While ListObject.Range.Column + ListObject.Range.Columns.Count - 1 > AdjustedNumberOfColumns
+                        XlsSheet.Columns(ListObject.Range.Column + ListObject.Range.Columns.Count - 1).Delete()
                     Loop
                 End If
             End If
@@ -249,6 +250,7 @@ Partial Public Class Chart
                         If Count > XlsSheet.Rows.Count Then Exit For
                     Catch ex As Exception
                         LogMessageToFile("Chart " & _Shape.Name & " update cell error: " & ex.Message)
+                        Count = Count + 1
                     End Try
                 Next Row
             Else
@@ -271,18 +273,18 @@ Partial Public Class Chart
                     Else
                         Skipped = j
                         For Each Column In _DataTable.Columns
-                            If Not (Count = 1 And Skipped = 1) Then
+                            If Not (Count + _StartFillingRowsAt - 1 = 1 And Skipped + _StartFillingColumnsAt - 1 = 1) Then
                                 Try
 
-                                    If XlsSheet.Cells(Count, Skipped).value <> "" Then
-                                        XlsSheet.Cells(Count, Skipped).value = ""
+                                    If CStr(XlsSheet.Cells(Count + _StartFillingRowsAt - 1, Skipped + _StartFillingColumnsAt - 1).value) <> "" Then
+                                        XlsSheet.Cells(Count + _StartFillingRowsAt - 1, Skipped + _StartFillingColumnsAt - 1).value = ""
                                     End If
-                                    Skipped = Skipped + 1
-                                    If Skipped > XlsSheet.Columns.Count Then Exit For
                                 Catch ex As Exception
-
+                                    LogMessageToFile("Chart " & _Shape.Name & " update cell error: " & ex.Message)
                                 End Try
                             End If
+                            Skipped = Skipped + 1
+                            If Skipped + _StartFillingColumnsAt - 1 > XlsSheet.Columns.Count Then Exit For
                         Next Column
 
                     End If
@@ -340,8 +342,10 @@ Partial Public Class Chart
             LogMessageToFile("Chart Apply 15")
 
             ' The workbook is closed only after the chart has been bound, because SetSourceData
-            ' refers to this sheet by name.
+            ' refers to this sheet by name, and also when a step above failed.
+            Finally
             ChartData.Workbook.close()
+            End Try
             LogMessageToFile("Chart Apply 16")
 
 
