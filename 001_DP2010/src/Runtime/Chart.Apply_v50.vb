@@ -20,7 +20,7 @@ Partial Public Class Chart
                 Dim colsToFill As Integer
                 Dim objChartData As Microsoft.Office.Interop.PowerPoint.ChartData = _Shape.Chart.ChartData
 
-                If _PowerPointVersion = 14 Or _PowerPointVersion = 15 Or _PowerPointVersion = 16 AndAlso FirstRun = True Then
+                If (_PowerPointVersion = 14 Or _PowerPointVersion = 15 Or _PowerPointVersion = 16) AndAlso FirstRun = True Then
                     objChartData.Activate()
                     _MakeDataSheetVisible = False
                 End If
@@ -79,7 +79,10 @@ Partial Public Class Chart
                 Dim fromrow As Integer
                 If _AdjustNumberOfRows = True And _WillScroll = False Then
                     rowsToFill = _DataTable.Rows.Count + (_StartFillingRowsAt - 1)
-                    objWorksheet.ListObjects(1)
+                    If objWorksheet.ListObjects.Count > 0 Then
+                        Dim objTable = objWorksheet.ListObjects(1)
+                        objTable.Resize(objWorksheet.Range(objTable.Range.Cells(1, 1), objTable.Range.Cells(rowsToFill - objTable.Range.Row + 1, objTable.Range.Columns.Count)))
+                    End If
                     fromrow = _DataTable.Rows.Count + (_StartFillingRowsAt - 1)
                 End If
 
@@ -91,10 +94,10 @@ Partial Public Class Chart
                         Dim objTable = objWorksheet.ListObjects(1)
 
                         ' The table is trimmed from its right edge, one whole worksheet column at
-                        ' a time, until its width matches fromcolumn. With 3 data columns starting
-                        ' at column 2, fromcolumn is 4, so a 6-column table loses columns 6 and 5.
-                        While objTable.Range.Columns.Count > fromcolumn
-                            objWorksheet.Columns(objTable.Range.Columns.Count).Delete()
+                        ' a time, until it ends at column fromcolumn. With 3 data columns starting
+                        ' at column 2, fromcolumn is 4, so a table A:F loses columns 6 and 5.
+                        While objTable.Range.Column + objTable.Range.Columns.Count - 1 > fromcolumn
+                            objWorksheet.Columns(objTable.Range.Column + objTable.Range.Columns.Count - 1).Delete()
                         End While
                     End If
                 End If
@@ -199,14 +202,14 @@ Partial Public Class Chart
                     Dim currentRowInWorksheet As Integer
                     ' The scroll window covers worksheet rows colNumber to colNumber + _ScrollSize
                     ' - 1. With StartFillingRowsAt 2, ScrollSize 3 and ScrollPosition 5, rows 2 to
-                    ' 4 show data rows 6 to 8 (zero-based), and row 1 keeps the headers.
+                    ' 4 show data rows 5 to 7 (zero-based), and row 1 keeps the headers.
                     For currentRowInWorksheet = colNumber To colNumber + _ScrollSize - 1
                         ' Window rows past the end of the table go to the Else branch and are
                         ' blanked, so values left by an earlier scroll position do not stay on the
                         ' chart.
-                        If currentRowInWorksheet + _ScrollPosition <= _DataTable.Rows.Count Then
+                        If currentRowInWorksheet - colNumber + _ScrollPosition < _DataTable.Rows.Count Then
                             Dim dr As System.Data.DataRow
-                            dr = _DataTable.Rows(currentRowInWorksheet - 1 + _ScrollPosition)
+                            dr = _DataTable.Rows(currentRowInWorksheet - colNumber + _ScrollPosition)
                             currentRowNumber = rowNumber
                             For Each dc As System.Data.DataColumn In _DataTable.Columns
                                 Dim dataValue As String
@@ -255,7 +258,7 @@ Partial Public Class Chart
                                 objCell = objWorksheet.Cells(currentRowInWorksheet, currentRowNumber)
                                 ' An empty cell compares equal to "" here, so it is neither
                                 ' written nor reported as changed.
-                                If objCell.value <> "" Then
+                                If CStr(objCell.value) <> "" Then
                                     dataValueChanged = True
                                     objCell = objWorksheet.Cells(currentRowInWorksheet, currentRowNumber)
                                     objCell.value = ""
