@@ -113,7 +113,7 @@ Partial Public Class Chart
                     DesiredRowsCount = _DataTable.Rows.Count + (_StartFillingRowsAt - 1)
 
                     Dim _ListObject As Microsoft.Office.Interop.Excel.ListObject
-                    _ListObject = ExcelWorksheet.ListObjects(1)
+                    _ListObject = If(ExcelWorksheet.ListObjects.Count > 0, ExcelWorksheet.ListObjects(1), Nothing)
 
                     Dim CurrentRowsCount As Integer
                     CurrentRowsCount = _DataTable.Rows.Count + (_StartFillingRowsAt - 1)
@@ -134,12 +134,11 @@ Partial Public Class Chart
                             Dim _ListObject As Object = ExcelWorksheet.ListObjects(1)
                             ' Deletes sheet columns until the first table is no wider than the
                             ' data columns plus the starting offset. Example: 3 data columns
-                            ' starting at column 2 give 4, so a 6-column table loses two. The
-                            ' deleted index is the table's width, which is its last column only
-                            ' when the table begins in column A.
-                            Do While _ListObject.Range.Columns.Count > CurrentColumnsCount
+                            ' starting at column 2 give 4, so a table A:F loses two. The
+                            ' deleted column is the sheet column holding the table's last column.
+                            Do While _ListObject.Range.Column + _ListObject.Range.Columns.Count - 1 > CurrentColumnsCount
 
-                                ExcelWorksheet.Columns(_ListObject.Range.Columns.Count).Delete()
+                                ExcelWorksheet.Columns(_ListObject.Range.Column + _ListObject.Range.Columns.Count - 1).Delete()
 
                             Loop
                         End If
@@ -254,13 +253,13 @@ Partial Public Class Chart
                 Else
 
                     ' Scrolling shows a fixed window of ScrollSize sheet rows starting at Row.
-                    ' Each sheet row maps to data row index CurrentRow - 1 + ScrollPosition.
+                    ' Each sheet row maps to data row index CurrentRow - Row + ScrollPosition.
                     ' Example: Row 2, ScrollPosition 5, ScrollSize 3 fills sheet rows 2 to 4 from
-                    ' data indexes 6 to 8.
+                    ' data indexes 5 to 7.
                     For CurrentRow = Row To Row + _ScrollSize - 1
 
-                        If CurrentRow + _ScrollPosition <= _DataTable.Rows.Count Then
-                            Dim _DataRow As DataRow = _DataTable.Rows(CurrentRow - 1 + _ScrollPosition)
+                        If CurrentRow - Row + _ScrollPosition < _DataTable.Rows.Count Then
+                            Dim _DataRow As DataRow = _DataTable.Rows(CurrentRow - Row + _ScrollPosition)
 
                             CurrentColumn = Column
 
@@ -299,7 +298,7 @@ Partial Public Class Chart
                             CurrentColumn = Column
 
                             For Each _DataColumn As DataColumn In _DataTable.Columns
-                                If ExcelWorksheet.Cells(CurrentRow, CurrentColumn).value <> "" Then
+                                If CStr(ExcelWorksheet.Cells(CurrentRow, CurrentColumn).value) <> "" Then
                                     ValueChanged = True
                                     ExcelWorksheet.Cells(CurrentRow, CurrentColumn).value = ""
                                 End If
@@ -320,9 +319,8 @@ Partial Public Class Chart
                 If _AdjustNumberOfRows Or _AdjustNumberOfColumns Then
                     ' The range always starts at A1 and ends at the last data cell. Example: 10
                     ' rows starting at row 2 and 3 columns starting at column 1 give Cells(11, 3),
-                    ' which is $A$1:$C$11. In scroll mode it still covers the whole table, not
-                    ' just the window.
-                    Dim NewRange As Object = ExcelWorksheet.Range(ExcelWorksheet.Cells(1, 1), ExcelWorksheet.Cells(_DataTable.Rows.Count + _StartFillingRowsAt - 1, _DataTable.Columns.Count + _StartFillingColumnsAt - 1))
+                    ' which is $A$1:$C$11. In scroll mode it covers the window's rows only.
+                    Dim NewRange As Object = ExcelWorksheet.Range(ExcelWorksheet.Cells(1, 1), ExcelWorksheet.Cells(If(_WillScroll, _ScrollSize, _DataTable.Rows.Count) + Row - 1, _DataTable.Columns.Count + Column - 1))
                     LogMessageToFile("Chart " & _Shape.Name & " range: " & _DataTable.Rows.Count & " " & _StartFillingRowsAt & " " & _DataTable.Columns.Count & " " & _StartFillingColumnsAt)
                     LogMessageToFile("Chart " & _Shape.Name & " range: " & NewRange.Address.ToString)
 
