@@ -85,6 +85,13 @@ Partial Public Class Chart
             oExcelWorksheet = oExcelWorkbook.Worksheets(1)
 
         Catch ex As Exception
+            Try
+                oExcelWorkbook.Close()
+                Marshal.ReleaseComObject(oExcelWorkbook)
+                Marshal.ReleaseComObject(oChartData)
+                Marshal.ReleaseComObject(oChart)
+            Catch
+            End Try
             Dim sErrorMessage As String = "Chart " & _Shape.Name & " failed to open the Excel worksheet: " & ex.Message
             LogMessageToFile(sErrorMessage)
             If _ProductCapabilities_ShowMessageBox Then
@@ -96,7 +103,7 @@ Partial Public Class Chart
             Exit Sub
         End Try
 
-
+        Try
         If _AdjustNumberOfRows And Not _WillScroll Then
             If oExcelWorksheet.ListObjects.Count > 0 Then
                 LogMessageToFile("Chart Apply 4 " & _Shape.Name)
@@ -119,11 +126,11 @@ Partial Public Class Chart
             If Not c > oExcelWorksheet.Columns.Count() Then
                 If oExcelWorksheet.ListObjects.Count > 0 Then
                     Dim oListObject = oExcelWorksheet.ListObjects(1)
-                    ' Columns are removed from the right until the list object is exactly as wide
-                    ' as the table plus the column offset. The list's column count is used as the
-                    ' worksheet column number, which holds when the list starts in column A.
-                    Do While oListObject.Range.Columns.Count > i_MostRecentColumn
-                        oExcelWorksheet.Columns(oListObject.Range.Columns.Count).Delete
+                    ' Columns are removed from the right until the list object ends at the table's
+                    ' width plus the column offset. The deleted column is the sheet column
+                    ' holding the list's last column.
+                    Do While oListObject.Range.Column + oListObject.Range.Columns.Count - 1 > i_MostRecentColumn
+                        oExcelWorksheet.Columns(oListObject.Range.Column + oListObject.Range.Columns.Count - 1).Delete
                     Loop
                 End If
             End If
@@ -178,7 +185,7 @@ Partial Public Class Chart
                             ' Dates are written as a formatted string, not as a date value.
                             If System.Type.GetTypeCode(dCol1.DataType) = TypeCode.DateTime Then
                                 oExcelWorksheet.Cells(iRowCounter, iColumnCounter).value =
-                                    Format(dRow1(dCol1.ColumnName), "MM/dd/yyyy hh:mm:ss")
+                                    Format(dRow1(dCol1.ColumnName), "MM/dd/yyyy HH:mm:ss")
                             ElseIf IsDBNull(dRow1(dCol1.ColumnName)) Then
                                 oExcelWorksheet.Cells(iRowCounter, iColumnCounter).value = ""
                             Else
@@ -219,13 +226,13 @@ Partial Public Class Chart
 
             ' Scroll mode fills sheet rows rr to rr + _ScrollSize - 1 from table rows shifted by
             ' _ScrollPosition. For example, with rr = 2, _ScrollPosition = 5 and _ScrollSize = 3,
-            ' sheet rows 2 to 4 show table rows at indexes 6 to 8.
+            ' sheet rows 2 to 4 show table rows at indexes 5 to 7.
             For iRowCounter = rr To rr + _ScrollSize - 1
 
-                ' This test matches the index below: row index iRowCounter - 1 + _ScrollPosition
-                ' exists only while iRowCounter + _ScrollPosition <= Rows.Count.
-                If iRowCounter + _ScrollPosition <= _DataTable.Rows.Count Then
-                    Dim dRow1 As DataRow = _DataTable.Rows(iRowCounter - 1 + _ScrollPosition)
+                ' This test matches the index below: row index iRowCounter - rr + _ScrollPosition
+                ' exists only while it is below Rows.Count.
+                If iRowCounter - rr + _ScrollPosition < _DataTable.Rows.Count Then
+                    Dim dRow1 As DataRow = _DataTable.Rows(iRowCounter - rr + _ScrollPosition)
 
 
                     iColumnCounter = cc
@@ -239,7 +246,7 @@ Partial Public Class Chart
                                 b_ValuesChanged = True
                                 If System.Type.GetTypeCode(dCol1.DataType) = TypeCode.DateTime Then
                                     oExcelWorksheet.Cells(iRowCounter, iColumnCounter).value =
-                                        Format(dRow1(dCol1.ColumnName), "MM/dd/yyyy hh:mm:ss")
+                                        Format(dRow1(dCol1.ColumnName), "MM/dd/yyyy HH:mm:ss")
                                 ElseIf IsDBNull(dRow1(dCol1.ColumnName)) Then
                                     oExcelWorksheet.Cells(iRowCounter, iColumnCounter).value = ""
                                 Else
@@ -273,15 +280,15 @@ Partial Public Class Chart
                     For Each dCol1 As DataColumn In _DataTable.Columns
                         If Not (iRowCounter = 1 And iColumnCounter = 1) Then
 
-                            If oExcelWorksheet.Cells(iRowCounter, iColumnCounter).value <> "" Then
+                            If CStr(oExcelWorksheet.Cells(iRowCounter, iColumnCounter).value) <> "" Then
                                 b_ValuesChanged = True
                                 oExcelWorksheet.Cells(iRowCounter, iColumnCounter).value = ""
                             End If
 
-                            iColumnCounter += 1
-                            If iColumnCounter > oExcelWorksheet.Columns.Count() Then
-                                Exit For
-                            End If
+                        End If
+                        iColumnCounter += 1
+                        If iColumnCounter > oExcelWorksheet.Columns.Count() Then
+                            Exit For
                         End If
                     Next
 
@@ -298,7 +305,9 @@ Partial Public Class Chart
             ' The source range runs from A1 to the last filled cell. For example, 10 rows starting
             ' at row 2 and 3 columns starting at column 2 end at Cells(11, 4), which is
             ' $A$1:$D$11.
-            oRange = oExcelWorksheet.Range(oExcelWorksheet.Cells(1, 1), oExcelWorksheet.Cells(_DataTable.Rows.Count + _StartFillingRowsAt - 1, _DataTable.Columns.Count + _StartFillingColumnsAt - 1))
+            Dim iLastRow As Integer = _DataTable.Rows.Count + rr - 1
+            If _WillScroll Then iLastRow = _ScrollSize + rr - 1
+            oRange = oExcelWorksheet.Range(oExcelWorksheet.Cells(1, 1), oExcelWorksheet.Cells(iLastRow, _DataTable.Columns.Count + cc - 1))
             LogMessageToFile("Chart " & _Shape.Name & " range: " & _DataTable.Rows.Count & " " & _StartFillingRowsAt & " " & _DataTable.Columns.Count & " " & _StartFillingColumnsAt)
             LogMessageToFile("Chart " & _Shape.Name & " range: " & oRange.Address.ToString)
             If _LastSourceRange Is Nothing Then
@@ -331,8 +340,9 @@ Partial Public Class Chart
 
         End Try
 
+        Finally
         Try
-            ' The workbook is closed before its COM references are released.
+            ' The workbook is closed before its COM references are released, also after an error above.
             If Not oExcelWorkbook Is Nothing Then oExcelWorkbook.Close()
 
         Catch ex As Exception
@@ -361,7 +371,7 @@ Partial Public Class Chart
         Catch ex As Exception
             LogMessageToFile("Chart " & _Shape.Name & " cleanup error: " & ex.Message)
         End Try
-
+        End Try
 
     End Sub
 
