@@ -70,7 +70,7 @@ Partial Public Class Chart
                         ' Columns beyond the sheet's column count are dropped.
                         If y <= ws.Columns.Count Then
                             ' Unchanged cells are not written again.
-                            If ws.Cells(x, y).value = column.ColumnName Then
+                            If Convert.ToString(ws.Cells(x, y).value) = column.ColumnName Then
 
                             Else
                                 ' Cell A1 is never overwritten by a header.
@@ -116,7 +116,7 @@ Partial Public Class Chart
 
                             ' Only cells whose text differs are written, so changed is set only by
                             ' real edits.
-                            If ws.Cells(ii, jj).value = value Then
+                            If Convert.ToString(ws.Cells(ii, jj).value) = value Then
                             Else
                                 ' When column names are not copied, A1 is left untouched.
                                 If Not (_CopyColumnNameInFirstRow = False And (ii = 1 And jj = 1)) Then
@@ -168,12 +168,12 @@ Partial Public Class Chart
                     modFunctions.LogMessageToFile("Chart Apply 9 ")
                     ' Scroll window: sheet rows _StartFillingRowsAt through
                     ' _StartFillingRowsAt+_ScrollSize-1 show table rows from index
-                    ' (i-1+_ScrollPosition). With a start row of 2, position 3 and size 4, sheet
-                    ' rows 2..5 show zero-based table rows 4..7.
+                    ' (i-ii+_ScrollPosition). With a start row of 2, position 3 and size 4, sheet
+                    ' rows 2..5 show zero-based table rows 3..6.
                     For i = i To i + _ScrollSize - 1
 
-                        If i + _ScrollPosition <= _DataTable.Rows.Count Then
-                            Dim row = _DataTable.Rows(i - 1 + _ScrollPosition)
+                        If i - ii + _ScrollPosition < _DataTable.Rows.Count Then
+                            Dim row = _DataTable.Rows(i - ii + _ScrollPosition)
 
                             Dim jj As Integer = j
                             For Each column As DataColumn In _DataTable.Columns
@@ -184,7 +184,7 @@ Partial Public Class Chart
                                     value = row.Item(column.ColumnName).ToString
                                 End If
 
-                                If ws.Cells(i, jj).value = value Then
+                                If Convert.ToString(ws.Cells(i, jj).value) = value Then
 
                                 Else
                                     If Not (_CopyColumnNameInFirstRow = False And (i = 1 And jj = 1)) Then
@@ -227,15 +227,15 @@ Partial Public Class Chart
                             Dim jj As Integer = j
                             For Each column As DataColumn In _DataTable.Columns
                                 If Not (i = 1 And jj = 1) Then
-                                    If ws.Cells(i, jj).value <> "" Then
+                                    If Convert.ToString(ws.Cells(i, jj).value) <> "" Then
                                         changed = True
                                         ws.Cells(i, jj).value = ""
                                     End If
+                                End If
 
-                                    jj = jj + 1
-                                    If jj > ws.Columns.Count Then
-                                        Exit For
-                                    End If
+                                jj = jj + 1
+                                If jj > ws.Columns.Count Then
+                                    Exit For
                                 End If
                             Next
                         End If
@@ -257,10 +257,10 @@ Partial Public Class Chart
                 ' row 11, column 4 (A1:D11).
                 Dim sourceRange
                 If Not _WillScroll Then
-                    sourceRange = ws.Range(ws.Cells(1, 1), ws.Cells(_DataTable.Rows.Count + _StartFillingRowsAt - 1, _DataTable.Columns.Count + _StartFillingColumnsAt - 1))
+                    sourceRange = ws.Range(ws.Cells(1, 1), ws.Cells(_DataTable.Rows.Count + i - 1, _DataTable.Columns.Count + j - 1))
 
                 Else
-                    sourceRange = ws.Range(ws.Cells(1, 1), ws.Cells(_ScrollSize + _StartFillingRowsAt - 1, _DataTable.Columns.Count + _StartFillingColumnsAt - 1))
+                    sourceRange = ws.Range(ws.Cells(1, 1), ws.Cells(_ScrollSize + ii - 1, _DataTable.Columns.Count + j - 1))
                 End If
 
                 Dim fire As Boolean = False
