@@ -145,15 +145,15 @@ Partial Public Class Chart
                                 End If
 
                             Next
-                            xr = xr + 1
-                            ' Writing stops at the worksheet's row limit.
-                            If xr > ws.Rows.Count Then
-                                Exit For
-                            End If
 
                         Catch ex As Exception
                             modFunctions.LogMessageToFile("Chart " + _Shape.Name + " update cell error: " + ex.Message)
                         End Try
+                        xr = xr + 1
+                        ' Writing stops at the worksheet's row limit.
+                        If xr > ws.Rows.Count Then
+                            Exit For
+                        End If
                     Next
                 Else
                     modFunctions.LogMessageToFile("Chart Apply scrolling ")
@@ -161,8 +161,8 @@ Partial Public Class Chart
                         ' This keeps the row index below Rows.Count. For example, with rowIndex 1,
                         ' _ScrollPosition 5 and _ScrollSize 3, sheet rows 1 to 3 show table rows 5
                         ' to 7 (zero-based).
-                        If xr + _ScrollPosition <= _DataTable.Rows.Count Then
-                            Dim dr As DataRow = _DataTable.Rows(xr - 1 + _ScrollPosition)
+                        If xr - rowIndex + _ScrollPosition < _DataTable.Rows.Count Then
+                            Dim dr As DataRow = _DataTable.Rows(xr - rowIndex + _ScrollPosition)
 
                             Try
                                 Dim xc As Integer = columnIndex
@@ -212,7 +212,7 @@ Partial Public Class Chart
                             ' an earlier scroll position do not stay on the chart.
                             Dim xc As Integer = columnIndex
                             For Each dc As DataColumn In _DataTable.Columns
-                                If ws.Cells(xr, xc).value <> "" Then
+                                If CStr(ws.Cells(xr, xc).value) <> "" Then
                                     applied = True
                                     ws.Cells(xr, xc).value = ""
                                 End If
@@ -233,7 +233,7 @@ Partial Public Class Chart
 
                 ' The range runs from A1 to the last written cell. For example, 10 rows with
                 ' _StartFillingRowsAt 2 and 3 columns with _StartFillingColumnsAt 1 gives A1:C11.
-                Dim range As Object = ws.Range(ws.Cells(1, 1), ws.Cells(_DataTable.Rows.Count + _StartFillingRowsAt - 1, _DataTable.Columns.Count + _StartFillingColumnsAt - 1))
+                Dim range As Object = ws.Range(ws.Cells(1, 1), ws.Cells(If(_WillScroll, _ScrollSize, _DataTable.Rows.Count) + rowIndex - 1, _DataTable.Columns.Count + columnIndex - 1))
                 modFunctions.LogMessageToFile("Chart " + _Shape.Name + " range: " + CStr(_DataTable.Rows.Count) + " " + CStr(_StartFillingRowsAt) + " " + CStr(_DataTable.Columns.Count) + " " + CStr(_StartFillingColumnsAt))
                 modFunctions.LogMessageToFile("Chart " + _Shape.Name + " range: " + range.Address.ToString)
 
@@ -276,6 +276,15 @@ Partial Public Class Chart
 
                 Catch ex As Exception
                 End Try
+                Try
+                    If ws IsNot Nothing Then Marshal.ReleaseComObject(ws)
+                    If wb IsNot Nothing Then Marshal.ReleaseComObject(wb)
+                    If oChart IsNot Nothing Then Marshal.ReleaseComObject(oChart)
+                Catch ex As Exception
+                End Try
+                ws = Nothing
+                wb = Nothing
+                oChart = Nothing
                 Try
                     If _SlideUpdateControl IsNot Nothing Then
                         ' Shifting Left by one and back leaves the control where it was but makes
