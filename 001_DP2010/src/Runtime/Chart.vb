@@ -231,10 +231,12 @@ Partial Public Class Chart
             LogMessageToFile("Chart Apply 7 " & _Shape.Name & " " & ex.Message)
             'silently fail
         Finally
-            LogMessageToFile("Chart Apply 8 " & _Shape.Name)
+            If _Shape IsNot Nothing Then LogMessageToFile("Chart Apply 8 " & _Shape.Name)
         End Try
     End Sub
     Public Sub Apply()
+        Dim bOwnsEntry As Boolean = False
+        Dim bOwnsBusy As Boolean = False
         Try
             If _Shape IsNot Nothing Then
                 SyncLock _Shape
@@ -249,19 +251,24 @@ Partial Public Class Chart
                                 Exit Sub
                             Else
                                 ChartProcessingList.Add(Nothing, _Shape.Name) 'mark that the chart is the processing queue
+                                bOwnsEntry = True
                             End If
                         End SyncLock
                     End If
                     LogMessageToFile("Chart Apply 1 " & _Shape.Name & " " & ChartProcessingBusy.ToString)
                     ' ChartProcessingBusy is shared across charts, so only one chart is updated at
                     ' a time. Others poll every 10 ms until it clears.
-                    While ChartProcessingBusy = True
-                        LogMessageToFile("Chart Apply 2 " & _Shape.Name & " " & ChartProcessingBusy.ToString)
-                        Thread.Sleep(10)
-                    End While
-                    ChartProcessingBusy = True
+                    SyncLock _ChartProcessingBusyLock
+                        While ChartProcessingBusy = True
+                            LogMessageToFile("Chart Apply 2 " & _Shape.Name & " " & ChartProcessingBusy.ToString)
+                            Thread.Sleep(10)
+                        End While
+                        ChartProcessingBusy = True
+                        bOwnsBusy = True
+                    End SyncLock
                     LogMessageToFile("Chart Apply " & _Shape.Name & " ")
                     Apply_v130()
+                    bOwnsBusy = False
                     ChartProcessingBusy = False
                     LogMessageToFile("Chart Apply done " & _Shape.Name & " ")
                 End SyncLock
@@ -269,18 +276,18 @@ Partial Public Class Chart
             LogMessageToFile("Chart Apply normal exit ")
         Catch ex As Exception
             LogMessageToFile("Chart Apply ex ")
-            ' The busy flag is cleared on every exit path, including failure. Otherwise a chart
+            ' The busy flag is cleared on every exit path that set it, including failure. Otherwise a chart
             ' that threw would leave every other chart waiting forever.
-            ChartProcessingBusy = False
+            If bOwnsBusy Then ChartProcessingBusy = False
             LogMessageToFile("Chart Apply error " & _Shape.Name & ": " & ex.Message)
 
             'silently fail
         Finally
             LogMessageToFile("Chart Apply finally ")
-            ChartProcessingBusy = False
-            ' The name is taken off the list on every exit, so the chart can be queued again
+            If bOwnsBusy Then ChartProcessingBusy = False
+            ' The name is taken off the list on every exit that added it, so the chart can be queued again
             ' later.
-            If ChartProcessingList IsNot Nothing Then
+            If bOwnsEntry AndAlso ChartProcessingList IsNot Nothing Then
                 SyncLock ChartProcessingList
                     If ChartProcessingList.Contains(_Shape.Name) Then
                         ChartProcessingList.Remove(_Shape.Name)
@@ -301,5 +308,6 @@ Partial Public Class Chart
     Private ws As Object
 
     Private _ScrollNextThread As Thread
+    Private Shared ReadOnly _ChartProcessingBusyLock As New Object()
 End Class
 End Namespace
