@@ -57,7 +57,11 @@ Namespace Runtime
                 _SlideNumber = -1
             End If
             Dim pPresentation As Microsoft.Office.Interop.PowerPoint.Presentation
-            pPresentation = _Shape.Parent.parent
+            Dim pParent As Object = _Shape.Parent
+            Do While Not TypeOf pParent Is Microsoft.Office.Interop.PowerPoint.Presentation
+                pParent = pParent.Parent
+            Loop
+            pPresentation = pParent
             Dim pres As New Presentation(pPresentation, Nothing)
             _IntelligentRefreshing = pres.IntelligentRefreshing
         End Sub
@@ -89,10 +93,11 @@ Namespace Runtime
         ''' </summary>
         Public Property AutoRefresh() As Boolean
             Get
-                Return _tmr.Enabled
+                Return _tmr IsNot Nothing AndAlso _tmr.Enabled
             End Get
             Set(ByVal value As Boolean)
                 If value = True Then
+                    If Not _tmr Is Nothing Then _tmr.Dispose()
                     _tmr = New System.Windows.Forms.Timer
                     _tmr.Interval = 1000
                     _tmr.Start()
