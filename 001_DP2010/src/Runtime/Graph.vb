@@ -249,7 +249,7 @@ Public Class Graph
 
                     If _AdjustNumberOfColumns Then
                         rg = oGraphDataSheet.Columns
-                        For iColumnDestination = CInt(_StartFillingColumnsAt) To _DataTable.Columns.Count
+                        For iColumnDestination = CInt(_StartFillingColumnsAt) To CInt(_StartFillingColumnsAt - 1 + _DataTable.Columns.Count)
                             ' -1 is how VB True travels as an Integer to the COM include flag. 0
                             ' is False.
                             toIncludeColumns(iColumnDestination) = -1
@@ -262,6 +262,8 @@ Public Class Graph
                     End If
 
                     iRowSource = CInt(_StartFillingRowsAt)
+                    iRowStart = iRowSource
+                    iColumnSource = CInt(_StartFillingColumnsAt)
                     ' Column names always go into sheet row 1, whatever StartFillingRowsAt is.
                     If _CopyColumnNameInFirstRow Then
                         iColumnDestination = CInt(_StartFillingColumnsAt)
@@ -288,9 +290,9 @@ Public Class Graph
                         For iRowDestination = iRowStart To CInt(iRowStart + _ScrollSize - 1)
                             ' Past the table's end, the remaining rows of the page are blanked so
                             ' a short last page shows nothing from the previous page.
-                            If iRowDestination + _ScrollPosition <= _DataTable.Rows.Count Then
+                            If iRowDestination - iRowStart + 1 + _ScrollPosition <= _DataTable.Rows.Count Then
 
-                                Dim dr As DataRow = _DataTable.Rows(CInt(iRowDestination - 1 + _ScrollPosition))
+                                Dim dr As DataRow = _DataTable.Rows(CInt(iRowDestination - iRowStart + _ScrollPosition))
 
                                 Try
                                     iColumnDestination = iColumnSource
@@ -303,7 +305,7 @@ Public Class Graph
                                 For Each DcX As DataColumn In _DataTable.Columns
                                     ' Only non-empty cells are cleared, to avoid needless COM
                                     ' writes.
-                                    If oGraphDataSheet.cells.item(iRowDestination, iColumnDestination).value <> "" Then
+                                    If CStr(oGraphDataSheet.cells.item(iRowDestination, iColumnDestination).value) <> "" Then
                                         oGraphDataSheet.cells.item(iRowDestination, iColumnDestination).value = ""
                                     End If
                                     iColumnDestination += 1
