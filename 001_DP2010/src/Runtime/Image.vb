@@ -34,6 +34,7 @@ Public Class Image
     Private _CachedTimeStamp As Date
     Private _IntelligentRefreshing As Boolean = True
     Private _ScrollNextThread As Thread
+    Private _TimerApplyLock As New Object
 
     Public Sub New(ByVal Designing As Boolean, PresentationFileName As String, ByVal Shape As Microsoft.Office.Interop.PowerPoint.Shape, ByVal DataConnectionID As Double, ByVal Column As String, ByVal RowNumber As Double, ImageColumnContains As Design.Image.enumImageColumnContains, ImageColumnContainsFolder As String, _
                    ImageColumnContainsExtension As String, ResizeAfterUpdate As Boolean, DataTable As DataTable, PlayNotification As Boolean, NotificationSound As String)
@@ -123,12 +124,17 @@ Public Class Image
             ' The field is declared WithEvents, so the Elapsed handler follows each newly assigned
             ' timer.
             If value Then
+                If _tmr IsNot Nothing Then
+                    _tmr.Stop()
+                    _tmr.Dispose()
+                End If
                 _tmr = New Timers.Timer(AutoRefreshRate)
                 _tmr.AutoReset = True
                 _tmr.Start()
             Else
                 If _tmr IsNot Nothing Then
                     _tmr.Stop()
+                    _tmr.Dispose()
                     _tmr = Nothing
                 End If
             End If
@@ -235,7 +241,7 @@ Public Class Image
                             _NewDisplayText = _NewDisplayText & _ImageColumnContainsExtension
                     End Select
 
-                    SetPicture(_NewValue, ValueChanged)
+                    SetPicture(_NewDisplayText, ValueChanged)
 
                     ' The address is written only when it differs, so the shape is not nudged on
                     ' every refresh.
@@ -270,7 +276,7 @@ Public Class Image
                             If (_NotificationSound Is Nothing OrElse _NotificationSound = "") = False AndAlso System.IO.File.Exists(ReplaceSystemFolders(_NotificationSound, _ActivePresentationFilename)) Then
                                 If modVariables.AudioQueue IsNot Nothing Then
                                     Dim Item As New modVariables.AudioQueueJob
-                                    Item.AddAudioFile(_NotificationSound)
+                                    Item.AddAudioFile(ReplaceSystemFolders(_NotificationSound, _ActivePresentationFilename))
                                     modVariables.AudioQueue.Enqueue(Item)
                                 End If
                             End If
@@ -357,7 +363,7 @@ Public Class Image
         ' Break link
         Try
             If _Shape IsNot Nothing Then
-                _Shape.LinkFormat.Update()
+                _Shape.LinkFormat.BreakLink()
             End If
         Catch
         End Try
@@ -377,6 +383,9 @@ Public Class Image
     ''' off. Errors are dropped, so the next tick simply tries again.
     ''' </summary>
     Private Sub _tmr_Elapsed(sender As Object, e As System.Timers.ElapsedEventArgs) Handles _tmr.Elapsed
+        If Not Monitor.TryEnter(_TimerApplyLock) Then
+            Exit Sub
+        End If
         Try
             If _SlideShowWindow IsNot Nothing Then
                 If _SlideNumber = -1 Then
@@ -392,6 +401,8 @@ Public Class Image
                 End If
             End If
         Catch ex As Exception
+        Finally
+            Monitor.Exit(_TimerApplyLock)
         End Try
 
     End Sub
