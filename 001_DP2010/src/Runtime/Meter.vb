@@ -199,12 +199,16 @@ Partial Public Class Meter
 
     Public Property AutoRefresh() As Boolean
         Get
-            ' Reading this needs a timer to exist. Disabling sets _tmr to Nothing.
-            Return _tmr.Enabled
+            ' Disabling sets _tmr to Nothing, which reads as not refreshing.
+            Return Not _tmr Is Nothing AndAlso _tmr.Enabled
         End Get
         Set(ByVal value As Boolean)
             If value = True Then
                 ' Each enable creates a new timer that reads AutoRefreshRate only at this moment.
+                If Not _tmr Is Nothing Then
+                    _tmr.Stop()
+                    _tmr.Dispose()
+                End If
                 _tmr = New System.Timers.Timer(AutoRefreshRate)
                 _tmr.AutoReset = True
                 _tmr.Start()
@@ -350,13 +354,13 @@ Partial Public Class Meter
                                             StepSize = (360 - _RotationMinimumRotation) + _RotationMaximumRotation
                                         End If
                                         If MinMaxRange <> 0 Then
-                                            If NewValue / MinMaxRange <> 0 Then
+                                            If (NewValue - _RotationMinimumValue) / MinMaxRange <> 0 Then
                                                 ' The rotation is the start angle plus the sweep
-                                                ' times value / (max - min). For example, a 0..100
+                                                ' times (value - min) / (max - min). For example, a 0..100
                                                 ' range, a 90 degree sweep and a value of 50 give
                                                 ' min + 45. A zero-width range leaves the shape at
                                                 ' the minimum rotation.
-                                                PropertyValue = StepSize * (NewValue / MinMaxRange)
+                                                PropertyValue = StepSize * ((NewValue - _RotationMinimumValue) / MinMaxRange)
                                             Else
                                                 PropertyValue = 0
                                             End If
@@ -379,10 +383,10 @@ Partial Public Class Meter
                                         Dim MinMaxRange As Double = _HeightMaximumValue - _HeightMinimumValue
 
                                         If MinMaxRange <> 0 Then
-                                            ' The height is MaximumSize * value / (max - min). For
+                                            ' The height is MaximumSize * (value - min) / (max - min). For
                                             ' example, a 0..100 range, MaximumSize 200 and a value
                                             ' of 25 give 50. A zero-width range gives 0.
-                                            PropertyValue = _HeightMaximumSize * (NewValue / MinMaxRange)
+                                            PropertyValue = _HeightMaximumSize * ((NewValue - _HeightMinimumValue) / MinMaxRange)
                                         Else
                                             PropertyValue = 0
                                         End If
@@ -409,7 +413,7 @@ Partial Public Class Meter
                                             ' The width uses the same scaling as the height. For
                                             ' example, a 0..100 range, MaximumSize 300 and a value
                                             ' of 50 give 150.
-                                            PropertyValue = _WidthMaximumSize * (NewValue / MinMaxRange)
+                                            PropertyValue = _WidthMaximumSize * ((NewValue - _WidthMinimumValue) / MinMaxRange)
                                         Else
                                             PropertyValue = 0
                                         End If
@@ -613,16 +617,15 @@ Partial Public Class Meter
                                     _ScrollTime = CInt(SDC.ScrollTime * 1000)
                                     _ScrollSize = SDC.ScrollStep
                                     _ScrollPosition = 0
-                                    If Not _tmr Is Nothing Then
+                                    If Not _tmr Is Nothing AndAlso _ScrollTime > 0 Then
                                         ' While scrolling, the refresh timer ticks at the scroll
                                         ' interval instead of AutoRefreshRate.
                                         _tmr.Interval = _ScrollTime
                                     End If
                                 End If
                                 ' The loop stops at the first connection whose ID matches, whether
-                                ' or not it scrolls. So the Apply below runs only when no
-                                ' connection on the slide has this ID.
-                                Return
+                                ' or not it scrolls. The Apply below then runs in either case.
+                                Exit For
                             End If
                         Next
 
