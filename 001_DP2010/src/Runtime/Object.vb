@@ -114,7 +114,7 @@ Public Class [Object]
 			End If
 		End Set
 		Get
-			Return _tmr.Enabled
+			Return _tmr IsNot Nothing AndAlso _tmr.Enabled
 		End Get
 	End Property
 
