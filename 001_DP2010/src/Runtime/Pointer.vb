@@ -41,6 +41,7 @@ Public Class Pointer
 	Dim _Duplicates As Collection
 	Dim _IntelligentRefreshing As Boolean = True
 	Dim _ScrollNextThread As Threading.Thread
+	Private ReadOnly _ApplyLock As New Object
 	Public Sub New(Designing As Boolean, PresentationFileName As String, Shape As PowerPoint.Shape, DataConnectionID As Double, ColumnX As String, ColumnY As String, RowNumber As Double, ScaleX As Double, ScaleY As Double, Rotation As String, FontColor As String, FillColor As String, Caption As String, DataTable As DataTable)
 		_Designing = Designing
 		_ActivePresentationFilename = PresentationFileName
@@ -122,6 +123,10 @@ Public Class Pointer
 	Public Property AutoRefresh As Boolean
 		Set(value As Boolean)
 			If value Then
+				If _tmr IsNot Nothing Then
+					_tmr.Stop()
+					_tmr.Dispose()
+				End If
 				_tmr = New Timers.Timer(Me.AutoRefreshRate)
 				_tmr.AutoReset = True
 				_tmr.Start()
@@ -133,7 +138,7 @@ Public Class Pointer
 			End If
 		End Set
 		Get
-			Return _tmr.Enabled
+			Return _tmr IsNot Nothing AndAlso _tmr.Enabled
 		End Get
 	End Property
 
@@ -205,9 +210,16 @@ Public Class Pointer
 			Next
 			If GeneratingSnapShotPresentation = False Then
 				' remove duplicates not needed
-				For aa As Double = _Duplicates.Count To _DataTable.Rows.Count Step -1
-					CType(_Duplicates(aa.ToString), PowerPoint.Shape).Delete()
-					_Duplicates.Remove(aa.ToString)
+				Dim Needed As New System.Collections.Generic.List(Of Object)
+				For aa As Double = 1 To (_DataTable.Rows.Count - 1)
+					Dim Key As String = (aa + _RowNumber + _ScrollPosition).ToString
+					If _Duplicates.Contains(Key) Then Needed.Add(_Duplicates(Key))
+				Next
+				For aa As Integer = _Duplicates.Count To 1 Step -1
+					If Not Needed.Contains(_Duplicates(aa)) Then
+						CType(_Duplicates(aa), PowerPoint.Shape).Delete()
+						_Duplicates.Remove(aa)
+					End If
 				Next
 			End If
 		End If
@@ -256,8 +268,8 @@ Public Class Pointer
 			Dim YT As Double = YH
 			If sh.Height > 0 Then YT = YH - (sh.Height / 2)
 
-			If _Caption IsNot Nothing AndAlso _Caption <> "" AndAlso Row <= _DataTable.Rows.Count - 1 Then
-				Dim v As String = _DataTable.Rows(Row)(_Caption)
+			If _Caption IsNot Nothing AndAlso _Caption <> "" AndAlso _DataTable.Columns.Contains(_Caption) AndAlso Row <= _DataTable.Rows.Count - 1 Then
+				Dim v As Object = _DataTable.Rows(Row)(_Caption)
 			End If
 			If _Rotation IsNot Nothing AndAlso _Rotation <> "" AndAlso _DataTable.Columns.Contains(_Rotation) AndAlso Row <= _DataTable.Rows.Count - 1 Then
 				Dim Rv As Object = _DataTable.Rows(Row)(_Rotation)
@@ -360,6 +372,7 @@ Public Class Pointer
 			End If
 		Catch ex As Exception
 		End Try
+		SyncLock _ApplyLock
 		Try
 			If Change Then Apply()
 		Catch ex As Exception
@@ -368,6 +381,7 @@ Public Class Pointer
 			Catch
 			End Try
 		End Try
+		End SyncLock
 
 	End Sub
 
@@ -378,6 +392,7 @@ Public Class Pointer
 	''' </summary>
 	Public WriteOnly Property Alive As Boolean
 		Set(value As Boolean)
+			SyncLock _ApplyLock
 			_Alive = value
 			_WillScroll = value
 			If value = False Then
@@ -421,6 +436,7 @@ Public Class Pointer
 					End If
 				End If
 			End If
+			End SyncLock
 		End Set
 	End Property
 	Public Sub ScrollNext()
@@ -453,7 +469,9 @@ Public Class Pointer
 					End If
 				End If
 				' this one is also scrolling. So update content
-				Apply()
+				SyncLock _ApplyLock
+					Apply()
+				End SyncLock
 			End If
 		Catch
 		End Try
