@@ -138,7 +138,7 @@ Public Class Rules
                                         Case Design.Rule.enumRuleComparison.GreaterThanOrEqualTo
                                             RuleMet = (FieldValueNumeric >= RuleValueNumeric)
                                         Case Design.Rule.enumRuleComparison.IsNull
-                                            RuleMet = (FieldValueNumeric = "") 'If field value is "" then condition is met
+                                            RuleMet = (FieldString = "") 'If field value is "" then condition is met
                                     End Select
 
                                 Case Design.Rule.enumRuleDataType.String
@@ -159,7 +159,7 @@ Public Class Rules
                                         S = S.Replace("]", "")
                                         If DataTable.Columns.Contains(S) = True Then
                                             Dim Sa As String = DataTable.Rows(RowNumber - 1 + StartAtRow - 1)(S) & ""
-                                            RuleValueString = Sa 'XML Error
+                                            RuleValueString = Sa.ToUpper 'XML Error
                                         End If
                                     End If
 
@@ -188,7 +188,6 @@ Public Class Rules
                                     ' The field text is converted with Visual Basic rules. An
                                     ' empty or non-boolean text throws into the rule's Catch.
                                     FieldValueboolean = FieldString
-                                    RuleValueboolean = .RuleCondition.Value
 
                                     If .RuleCondition.Value <> "" Then
                                         If (.RuleCondition.Value.ToString.StartsWith("[") And .RuleCondition.Value.ToString.EndsWith("]")) Then
@@ -198,8 +197,13 @@ Public Class Rules
                                             If DataTable.Columns.Contains(S) = True Then
                                                 Dim Sb As Boolean
                                                 Sb = DataTable.Rows(RowNumber - 1 + StartAtRow - 1)(S) & ""
+                                                RuleValueboolean = Sb
                                             End If
+                                        Else
+                                            RuleValueboolean = .RuleCondition.Value
                                         End If
+                                    Else
+                                        RuleValueboolean = .RuleCondition.Value
                                     End If
 
                                     ' Only Equals is evaluated for booleans. Other comparisons
