@@ -1482,8 +1482,8 @@ Namespace Runtime
         ''' <summary>
         ''' Runs every second on the UI thread. It advances every runtime shape on the current show
         ''' position by one record. Images on the slide all advance in a first pass, before any
-        ''' other shape type. Clocks and website images are never stepped. An error ends the current
-        ''' tick silently, and the next tick tries again.
+        ''' other shape type. Clocks and website images are never stepped. An error in one shape's
+        ''' step is logged, and the other shapes on the slide still advance.
         ''' </summary>
         Private Sub _tmrScroller_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles _tmrScroller.Tick
             Try
@@ -1493,17 +1493,22 @@ Namespace Runtime
                     If RuntimeShape.SlideNumber = CurrentSlide Then
                         Select Case (RuntimeShape.ShapeType())
                             Case DP2010.Design.Shape.enumShapeType.Image
+                                Try
                                 With New qRuntimeShape
                                     .RunTimeShapeImage = RuntimeShape.Shape
                                     .Start()
 
                                 End With
+                                Catch ex As Exception
+                                    LogMessageToFile("Error while scrolling shape: " & ex.Message)
+                                End Try
                         End Select
                     End If
                 Next
 
                 For Each RuntimeShape In _SlideShowControls
                     If RuntimeShape.SlideNumber = CurrentSlide Then
+                        Try
                         Select Case (RuntimeShape.ShapeType())
 
                             Case DP2010.Design.Shape.enumShapeType.Textbox
@@ -1554,6 +1559,9 @@ Namespace Runtime
                                     .Start()
                                 End With
                         End Select
+                        Catch ex As Exception
+                            LogMessageToFile("Error while scrolling shape: " & ex.Message)
+                        End Try
                     End If
 
 
