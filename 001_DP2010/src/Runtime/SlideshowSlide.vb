@@ -198,7 +198,7 @@ Public Class SlideShowSlide
 
                 ' in feite beter een ordered listlgetal
 
-            Case Design.Shape.enumShapeType.Table, Design.Shape.enumShapeType.Image, Design.Shape.enumShapeType.Chart, Design.Shape.enumShapeType.Object, Design.Shape.enumShapeType.Meter, Design.Shape.enumShapeType.Pointer, Design.Shape.enumShapeType.Audio, Design.Shape.enumShapeType.Video
+            Case Design.Shape.enumShapeType.Table, Design.Shape.enumShapeType.Image, Design.Shape.enumShapeType.Chart, Design.Shape.enumShapeType.Graph, Design.Shape.enumShapeType.Object, Design.Shape.enumShapeType.Meter, Design.Shape.enumShapeType.Pointer, Design.Shape.enumShapeType.Audio, Design.Shape.enumShapeType.Video
                 Select Case shapeprops.ShapeType
                     Case Design.Shape.enumShapeType.Table
                         Dim r As New Design.Table(Nothing, sh, "")
@@ -209,9 +209,9 @@ Public Class SlideShowSlide
                                 If r.SpecialRowSelection = False Then
                                     ConnectionInformation(CStr(r.DataConnectionID)) = 1
                                 Else
-                                    ' With a special row selection, the minimum becomes the start
-                                    ' position of that selection.
-                                    ConnectionInformation(CStr(r.DataConnectionID)) = r.RowSelectionStartPosition
+                                    ' With a special row selection, the start position of that
+                                    ' selection replaces the minimum only when it is lower.
+                                    If r.RowSelectionStartPosition < ConnectionInformation(CStr(r.DataConnectionID)) Then ConnectionInformation(CStr(r.DataConnectionID)) = r.RowSelectionStartPosition
                                 End If
                             End If
                         End If
@@ -226,6 +226,13 @@ Public Class SlideShowSlide
                         Dim r As New Design.Chart(Nothing, sh, "")
                         If ConnectionInformation.Contains(CStr(r.DataConnectionID)) Then
                             ' A chart is taken to need data from row 1.
+                            If 1 < ConnectionInformation(CStr(r.DataConnectionID)) Then ConnectionInformation(CStr(r.DataConnectionID)) = 1
+                        End If
+
+                    Case Design.Shape.enumShapeType.Graph
+                        Dim r As New Design.Graph(Nothing, sh, "")
+                        If ConnectionInformation.Contains(CStr(r.DataConnectionID)) Then
+                            ' A graph is taken to need data from row 1.
                             If 1 < ConnectionInformation(CStr(r.DataConnectionID)) Then ConnectionInformation(CStr(r.DataConnectionID)) = 1
                         End If
 
@@ -311,10 +318,9 @@ Public Class SlideShowSlide
                 For Each dc In _DataConnections
                     If ConnectionInformation.Contains(CStr(dc.ID)) Then
                         Dim dt As DataTable = DataServer.GetData(Name, dc.ID)
-                        ' An unused connection has a minimum of 0, so 0 >= 0 holds. Such a
-                        ' connection keeps the slide visible even with an empty table, as long as
-                        ' GetData returns a table.
-                        If dt IsNot Nothing AndAlso dt.Rows.Count >= ConnectionInformation(CStr(dc.ID)) Then
+                        ' An unused connection has a minimum of 0. Such a connection keeps the
+                        ' slide visible only when GetData returns a table with at least one row.
+                        If dt IsNot Nothing AndAlso dt.Rows.Count > 0 AndAlso dt.Rows.Count >= ConnectionInformation(CStr(dc.ID)) Then
                             modFunctions.LogMessageToFile("Slide visibility (D1) " & dt.Rows.Count & " | " & ConnectionInformation(CStr(dc.ID)))
                             allNoData = False
                             Exit For
@@ -383,9 +389,10 @@ Public Class SlideShowSlide
                 Dim allNoData As Boolean = True
                 For Each dc In _DataConnections
                     If ConnectionInformation.Contains(CStr(dc.ID)) Then
-                        ' The same NewData is tested against each connection's minimum, whatever
-                        ' ConnectionID it came from.
-                        If NewData IsNot Nothing AndAlso NewData.Rows.Count >= ConnectionInformation(CStr(dc.ID)) Then
+                        ' NewData is tested for its own connection; other connections use the
+                        ' data the server holds for them. An empty table never counts as data.
+                        Dim dt As DataTable = If(dc.ID = ConnectionID, NewData, DataServer.GetData(Name, dc.ID))
+                        If dt IsNot Nothing AndAlso dt.Rows.Count > 0 AndAlso dt.Rows.Count >= ConnectionInformation(CStr(dc.ID)) Then
                             allNoData = False
                             Exit For
                         End If
