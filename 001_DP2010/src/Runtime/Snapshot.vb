@@ -86,6 +86,7 @@ Public Class Snapshot
         ' The runtime rethrows ThreadAbortException at the end of its handler anyway. Catching it
         ' first keeps an abort from being logged, auto-saved or reported as Completed(False).
         Try
+            _SnapshotPresentation = Nothing
             If BasePresentation IsNot Nothing Then
                 sourceSaved = BasePresentation.Saved
             End If
@@ -139,6 +140,7 @@ Public Class Snapshot
             ' the same folder.
             Dim fname As String = System.IO.Path.GetTempFileName()
             Dim ext As String = System.IO.Path.GetExtension(_BasePresentation.FullName)
+            System.IO.File.Delete(fname)
             fname = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(fname), System.IO.Path.GetFileNameWithoutExtension(fname)) & ext
             If System.IO.File.Exists(fname) Then
                 System.IO.File.Delete(fname)
@@ -239,6 +241,11 @@ Public Class Snapshot
                     LogMessageToFile("Auto-saved file as " & _SnapshotPresentation.FullName)
                 End If
             Catch ex2 As Exception
+            End Try
+
+            Try
+                If _SnapshotPresentation IsNot Nothing Then _SnapshotPresentation.Close()
+            Catch ex3 As Exception
             End Try
 
             ' Callers receive a plain Exception that carries only the message.
@@ -994,7 +1001,7 @@ Public Class Snapshot
     ''' </summary>
     Private Sub NewSnapShotPreparePresentation()
 
-        ' Number of slides the single-page branch has inserted so far. Adding it to a base slide
+        ' Number of slides inserted so far. Adding it to a base slide
         ' index gives that slide's position in the snapshot.
         Dim newpresentationoffset As Integer = 0
         ' Base index just past the last scroll-over block. It starts at 0, so the first
@@ -1046,13 +1053,13 @@ Public Class Snapshot
                     ' = 3, and start row 6 gives ceil(20 / 10) = 2. The slide itself is page 1, so
                     ' 3 pages mean 2 copies.
                     Dim NumberOfStreetSlides As Double = Math.Ceiling((Me._DataServer.GetData(Me._BasePresentation.FullName, sc.ID).Rows.Count - (DataTableStartRow - 1)) / sc.ScrollStep)
-                    ' Dim with bound n gives elements 0 to n. Only elements 1 to ScrollOverPages
+                    ' Dim with bound n gives elements 0 to n. Elements 0 to ScrollOverPages - 1
                     ' are filled below, and they hold the slide indexes of the block to duplicate.
-                    Dim NumberOfPagesPerSlide(CInt(sc.ScrollOverPages)) As Object
+                    Dim NumberOfPagesPerSlide(CInt(sc.ScrollOverPages) - 1) As Object
 
                     For i As Integer = 1 To CInt(sc.ScrollOverPages)
                         ' For example, a block at slide 4 with 2 pages holds 4 and 5.
-                        NumberOfPagesPerSlide(i) = sl.SlideIndex + (i - 1)
+                        NumberOfPagesPerSlide(i - 1) = sl.SlideIndex + newpresentationoffset + (i - 1)
                     Next
                     ' The existing block is page 1, and v numbers the copies from 2 to
                     ' NumberOfStreetSlides. When the data fits on one page, or there are no rows,
@@ -1061,6 +1068,7 @@ Public Class Snapshot
                         ' Duplicating a slide range puts the copies directly after that range, so
                         ' each new block lands behind the block it was made from.
                         Dim mySlideRange As Microsoft.Office.Interop.PowerPoint.SlideRange = Me._SnapshotPresentation.Slides.Range(NumberOfPagesPerSlide).Duplicate()
+                        newpresentationoffset += mySlideRange.Count
                         ' v is passed on so that tables, charts and graphs can compute their rows
                         ' from the page number. Other shapes step their own row number forward by
                         ' the scroll step.
@@ -1070,7 +1078,7 @@ Public Class Snapshot
                         ' Moves the indexes on to the copies just made, so the next pass
                         ' duplicates the newest page. For example, 4 and 5 become 6 and 7.
                         For i As Integer = 1 To CInt(sc.ScrollOverPages)
-                            NumberOfPagesPerSlide(i) = NumberOfPagesPerSlide(i) + sc.ScrollOverPages
+                            NumberOfPagesPerSlide(i - 1) = NumberOfPagesPerSlide(i - 1) + sc.ScrollOverPages
                         Next
                     Next
                 ElseIf sl.SlideIndex >= endscrolloverpageslidenumber Then
@@ -1144,6 +1152,7 @@ Public Class Snapshot
         Dim temporarypresentation As Presentation
 
         Try
+            _SnapshotPresentation = Nothing
 
             Dim masterrownumber As Integer = 1
             Dim param As DP2010.Design.Shape = New DP2010.Design.Shape(Me._BasePresentation, MasterShape)
@@ -1280,6 +1289,7 @@ Public Class Snapshot
                 End Select
 
                 _SnapshotPresentation.Close()
+                _SnapshotPresentation = Nothing
 
                 ' The working .pptx is deleted only after Close, because PowerPoint holds the file
                 ' open until then. For other formats it served only as the source of the export.
@@ -1301,6 +1311,10 @@ Public Class Snapshot
             Call temporarypresentation.DeleteGeneratedPresentation()
 
         Catch ex As Exception
+            Try
+                If _SnapshotPresentation IsNot Nothing Then _SnapshotPresentation.Close()
+            Catch ex2 As Exception
+            End Try
             If temporarypresentation IsNot Nothing Then
                 Call temporarypresentation.DeleteGeneratedPresentation()
             End If
