@@ -245,7 +245,7 @@ Public Class Table
 
     Public Property AutoRefresh() As Boolean
         Get
-            Return _tmr.Enabled
+            Return _tmr IsNot Nothing AndAlso _tmr.Enabled
         End Get
         Set(value As Boolean)
             If value = True Then
@@ -554,20 +554,20 @@ Public Class Table
                                     If Not _Shape.Table.Cell(EmptyRowNr, k).Shape.TextFrame.TextRange.Text = "" Then _Shape.Table.Cell(EmptyRowNr, k).Shape.TextFrame.TextRange.Text = "" 'LeeghalenIndienNoodzakelijk
                                     Dim Formattin As DP2010.Design.Formatting.CellFormatting = Nothing
                                     Dim Rules As System.Collections.Generic.List(Of DP2010.Design.Rule) = Nothing
-                                    If j <= _Formatting.GetUpperBound(0) And k <= _Formatting.GetUpperBound(1) Then
-                                        Formattin = _Formatting(j, k)
+                                    If EmptyRowNr <= _Formatting.GetUpperBound(0) And k <= _Formatting.GetUpperBound(1) Then
+                                        Formattin = _Formatting(EmptyRowNr, k)
                                     End If
-                                    If j <= _Rules.GetUpperBound(0) And k <= _Rules.GetUpperBound(1) Then
-                                        Rules = _Rules(j, k)
+                                    If EmptyRowNr <= _Rules.GetUpperBound(0) And k <= _Rules.GetUpperBound(1) Then
+                                        Rules = _Rules(EmptyRowNr, k)
                                     End If
-                                    If Formattin Is Nothing AndAlso j <= _Formatting.GetUpperBound(0) And _StartFillingColumnsAt <= _Formatting.GetUpperBound(1) Then
-                                        Formattin = _Formatting(j, _StartFillingColumnsAt)
+                                    If Formattin Is Nothing AndAlso EmptyRowNr <= _Formatting.GetUpperBound(0) And _StartFillingColumnsAt <= _Formatting.GetUpperBound(1) Then
+                                        Formattin = _Formatting(EmptyRowNr, _StartFillingColumnsAt)
                                     End If
                                     If Rules Is Nothing AndAlso _StartFillingRowsAt <= _Rules.GetUpperBound(0) And k <= _Rules.GetUpperBound(1) Then
                                         Rules = _Rules(_StartFillingRowsAt, k)
                                     End If
 
-                                    ApplyTableCell(EmptyRowNr, k, j, k, _Shape.Table.Cell(j, k), "", Formattin, Rules, j - (_StartFillingRowsAt - 1) + OldScollPosition)
+                                    ApplyTableCell(EmptyRowNr, k, EmptyRowNr, k, _Shape.Table.Cell(EmptyRowNr, k), "", Formattin, Rules, EmptyRowNr - (_StartFillingRowsAt - 1) + OldScollPosition)
 
                                     k = k + 1
                                     If k > _Shape.Table.Columns.Count Then Exit For
