@@ -87,6 +87,7 @@ Public Class Textbox
     Private _IsShapeOnMaster As Boolean
     Private _IntelligentRefreshing As Boolean = True
     Private _ScrollNextThread As Thread
+    Private ReadOnly _SyncRoot As New Object
 
     Sub New(ByVal Designing As Boolean,
             ByVal Shape As Microsoft.Office.Interop.PowerPoint.Shape,
@@ -329,6 +330,7 @@ Public Class Textbox
     End Property
 
     Sub Apply()
+        SyncLock _SyncRoot
 
         Dim Changed As Boolean = False
         Dim Value As String
@@ -461,7 +463,7 @@ Public Class Textbox
                                         If values.GetUpperBound(0) > 0 Then
                                             Value = values(0)
                                         Else
-                                            Value = ""
+                                            Value = values(0)
                                         End If
                                         _AlternatePosition = 0
                                     End If
@@ -641,6 +643,7 @@ Public Class Textbox
 
         End If
 
+        End SyncLock
     End Sub
 
     Sub BlankOnSave_Set()
@@ -786,11 +789,10 @@ Public Class Textbox
                                         _tmr.Interval = _ScrollTime
                                     End If
                                 End If
-                                ' Leaves the setter as soon as the matching connection is found,
+                                ' Leaves the loop as soon as the matching connection is found,
                                 ' whether or not it scrolls. The Apply below and the alternate
-                                ' timer are then skipped; both run only when no connection matches
-                                ' this ID.
-                                Exit Property
+                                ' timer still run.
+                                Exit For
                             End If
                         Next
                         Apply()
@@ -820,6 +822,7 @@ Public Class Textbox
     End Sub
 
     Sub ScrollNextWorker()
+        SyncLock _SyncRoot
 
         Try
 
@@ -867,17 +870,20 @@ Public Class Textbox
             End If
         Catch 'updating scroll position and text
         End Try
+        End SyncLock
     End Sub
 
     ''' <summary>
     ''' Apply wraps the position when it passes the last line.
     ''' </summary>
     Private Sub _tmrAlternate_Elapsed(sender As Object, e As Timers.ElapsedEventArgs) Handles _tmrAlternate.Elapsed
+        SyncLock _SyncRoot
         Try
             _AlternatePosition += 1
             Apply()
         Catch ex As Exception
         End Try
+        End SyncLock
     End Sub
 
 
