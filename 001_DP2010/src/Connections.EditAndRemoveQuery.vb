@@ -317,54 +317,29 @@ Partial Public Class Connections
         Dim dataSources As New SortedList
         ' A 32-bit process reading HKLM\Software is redirected by Windows to the 32-bit
         ' registry view, so only DSNs registered for that bitness are listed.
-        Dim key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software")
+        ' The key is opened by its full path, so no intermediate key is left open.
+        Dim key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\" & ccTypeCodeODBC & "\ODBC.INI\ODBC Data Sources")
         If Not key Is Nothing Then
-            key = key.OpenSubKey(ccTypeCodeODBC)
-            If Not key Is Nothing Then
-                key = key.OpenSubKey("ODBC.INI")
-                If Not key Is Nothing Then
-                    key = key.OpenSubKey("ODBC Data Sources")
-                    If Not key Is Nothing Then
-                        Dim values As String() = key.GetValueNames()
-                        For Each name As String In values
-                            ' Registry value names are unique within one key, so Add does not
-                            ' meet a duplicate key here. The DataSourceType value is stored
-                            ' but PopulateODBCs reads only the keys.
-                            dataSources.Add(name, DataSourceType.System)
-                        Next name
-                    End If
-                    ' When the "ODBC Data Sources" subkey is missing, key is Nothing here and
-                    ' Close throws; the empty Catch absorbs that.
-                    Try
-                        key.Close()
-                    Catch
-                    End Try
-                End If
-            End If
+            Dim values As String() = key.GetValueNames()
+            For Each name As String In values
+                ' Registry value names are unique within one key, so Add does not
+                ' meet a duplicate key here. The DataSourceType value is stored
+                ' but PopulateODBCs reads only the keys.
+                dataSources.Add(name, DataSourceType.System)
+            Next name
+            key.Close()
         End If
         Return dataSources
     End Function
     Private Function GetUserDataSourceNames() As SortedList
         Dim dataSources As New SortedList
-        Dim key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software")
+        Dim key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\" & ccTypeCodeODBC & "\ODBC.INI\ODBC Data Sources")
         If Not key Is Nothing Then
-            key = key.OpenSubKey(ccTypeCodeODBC)
-            If Not key Is Nothing Then
-                key = key.OpenSubKey("ODBC.INI")
-                If Not key Is Nothing Then
-                    key = key.OpenSubKey("ODBC Data Sources")
-                    If Not key Is Nothing Then
-                        Dim values As String() = key.GetValueNames()
-                        For Each name As String In values
-                            dataSources.Add(name, DataSourceType.User)
-                        Next name
-                    End If
-                    Try
-                        key.Close()
-                    Catch
-                    End Try
-                End If
-            End If
+            Dim values As String() = key.GetValueNames()
+            For Each name As String In values
+                dataSources.Add(name, DataSourceType.User)
+            Next name
+            key.Close()
         End If
         Return dataSources
     End Function
