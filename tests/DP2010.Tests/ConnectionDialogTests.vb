@@ -91,6 +91,20 @@ Public Class ConnectionDialogTests
         Assert.Equal({7.0}, PresProps.DataConnections.Select(Function(c) c.ID).ToArray())
     End Sub
 
+    ''' <summary>
+    ''' The connection list hands back what it was loaded with: a text file query under its
+    ''' connection, and an Outlook query, which has no connection above it.
+    ''' </summary>
+    <Fact>
+    Public Sub TheConnectionListHandsBackATextFileQueryAndAnOutlookQuery()
+        Dim TextQuery As New DataServer.DataConnection(_Pres, 8, "", DataServer.enumConnectionLevel.Query, 7) With {.Type = DataServer.enumConnectionTypes.TextFile}
+        Dim OutlookQuery As New DataServer.DataConnection(_Pres, 9, "", DataServer.enumConnectionLevel.Query, -1) With {.Type = DataServer.enumConnectionTypes.MicrosoftOutlook}
+        Dim f As New Connections
+        f.DataConnections = New List(Of DataServer.DataConnection) From {NewConnection(DataServer.enumConnectionTypes.TextFile, DataServer.enumConnectionLevel.Connection), TextQuery, OutlookQuery}
+        Assert.Equal({7.0, 8.0, 9.0}, f.DataConnections.Select(Function(c) c.ID).ToArray())
+        f.Dispose()
+    End Sub
+
     <Fact>
     Public Sub TheSQLServerDialogAsksForAUserNameOnlyWithoutWindowsAuthentication()
         Dim d As New DatabaseSQLServer With {.DataConnection = NewConnection(DataServer.enumConnectionTypes.MicrosoftSQLServer, DataServer.enumConnectionLevel.Connection), .Server = "127.0.0.1"}
