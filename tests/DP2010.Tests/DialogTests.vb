@@ -131,6 +131,19 @@ Public Class DialogTests
                      RSSFeedBrowser.FeedLinks("http://127.0.0.1/feed", "<?xml version=""1.0""?><rss version=""2.0""></rss>"))
     End Sub
 
+    ''' <summary>
+    ''' A variable whose value cell was left empty comes back with an empty value.
+    ''' </summary>
+    <Fact>
+    Public Sub TheVariablesDialogHandsBackAVariableWithAnEmptyValue()
+        Dim d As New PresentationVariables
+        d.Variables = New Specialized.NameValueCollection From {{"Region", "North"}}
+        CType(d.DataGridViewVariables.DataSource, DataTable).Rows.Add("Year")
+        Assert.Equal(DialogResult.OK, ClickOK(d, d.OK_Button))
+        Assert.Equal({"North", ""}, {d.Variables("Region"), d.Variables("Year")})
+        d.Dispose()
+    End Sub
+
     <Fact>
     Public Sub SettingsTurnTheTipsOffAndShowThemAllAgain()
         Dim Saved As Boolean() = {MySettings.Default.ShowTipShapeTable, MySettings.Default.ShowTipSlideScrolling, MySettings.Default.WriteToLogfile}
