@@ -143,6 +143,23 @@ Public Class RibbonJobTests
     End Sub
 
     ''' <summary>
+    ''' Inspect marks the message of a text box bound to a column the table lacks as an error.
+    ''' </summary>
+    <Fact>
+    Public Sub InspectShowsAMissingColumnAsAnError()
+        Dim Textbox As New Design.Textbox(_Pres, _Shp, "") With {.Column = "Country"}
+        DPFW.DataServer.AddServer(New Presentation(_Pres, DPFW.DataServer))
+        Dim f As New PresentationInspect
+        f.Inspect(_Pres, DPFW.DataServer)
+        AddHandler f.Shown, Sub() f.Close()
+        f.ShowDialog()
+        Dim Messages = f.TreeViewInspectOutput.Nodes.Cast(Of TreeNode).SelectMany(Function(n) n.Nodes.Cast(Of TreeNode)).SelectMany(Function(n) n.Nodes.Cast(Of TreeNode))
+        Assert.Equal(Drawing.Color.Red, Messages.Single(Function(n) n.Text = "Table does not contains column Country").BackColor)
+        f.Dispose()
+        _Pres.Close()
+    End Sub
+
+    ''' <summary>
     ''' The list and an editor it opened are disposed once closed: left to the finalizer, a dialog
     ''' that owned a message box was laid out on its thread, its fonts gone, and the host died.
     ''' </summary>
