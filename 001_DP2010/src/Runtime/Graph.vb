@@ -463,9 +463,8 @@ Public Class Graph
                     If Not _SlideProperties.SlideDataConnections Is Nothing Then
                         For Each sdc As Design.SlideDataConnection In _SlideProperties.SlideDataConnections
 
-                            ' Exit Property returns as soon as this connection's entry is found,
-                            ' so the Apply below runs only when no connection on the slide has
-                            ' this ID.
+                            ' Exit For leaves the loop as soon as this connection's entry is found;
+                            ' the Apply below then runs in either case.
                             If _DataConnectionID = sdc.ID Then
                                 If sdc.ScrollEnabled Then
                                     _WillScroll = True
@@ -478,7 +477,7 @@ Public Class Graph
                                         _tmr.Interval = _ScrollTime
                                     End If
                                 End If
-                                Exit Property
+                                Exit For
                             End If
                         Next
 
