@@ -223,7 +223,7 @@ Public Class [Object]
 
 	''' <summary>
 	''' False resets the scroll state. True looks up this shape's connection: a matching ID,
-	''' scrolling or not, leaves early, so the Apply below only runs when no connection matches.
+	''' scrolling or not, leaves the loop, and the Apply below runs in either case.
 	''' </summary>
 	Public WriteOnly Property Alive As Boolean
 		Set(value As Boolean)
@@ -249,7 +249,7 @@ Public Class [Object]
 										_tmr.Interval = _ScrollTime
 									End If
 								End If
-								Exit Property
+								Exit For
 							End If
 						Next
 						Apply()
