@@ -388,7 +388,7 @@ Public Class Pointer
 	''' <summary>
 	''' False deletes every duplicate so none stay on the slide after the show, then drops the
 	''' collection. True creates the empty collection Apply needs; a matching connection leaves
-	''' early, so Apply only runs when none matches.
+	''' the loop, and Apply runs in either case.
 	''' </summary>
 	Public WriteOnly Property Alive As Boolean
 		Set(value As Boolean)
@@ -429,7 +429,7 @@ Public Class Pointer
 										_tmr.Interval = _ScrollTime
 									End If
 								End If
-								Exit Property
+								Exit For
 							End If
 						Next
 						Apply()
