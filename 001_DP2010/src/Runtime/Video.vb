@@ -306,10 +306,9 @@ Public Class Video
                                         _tmr.Interval = _ScrollTime
                                     End If
                                 End If
-                                ' Once a matching connection is found, the setter returns here, so
-                                ' the Apply below runs only when no connection on the slide
-                                ' matches this ID.
-                                Exit Property
+                                ' Once a matching connection is found, the loop ends here; the
+                                ' Apply below then runs in either case.
+                                Exit For
                             End If
                         Next
 
