@@ -294,8 +294,8 @@ Public Class Textbox
 
     Property AutoRefresh As Boolean
         Get
-            ' Throws if AutoRefresh has never been set to True, because _tmr is then Nothing.
-            Return _tmr.Enabled
+            ' Reads False if AutoRefresh has never been set to True, because _tmr is then Nothing.
+            Return _tmr IsNot Nothing AndAlso _tmr.Enabled
         End Get
         Set(value As Boolean)
             If value Then
