@@ -144,7 +144,7 @@ Public Class WebsiteImage
     Public Property AutoRefresh As Boolean
 #Enable Warning IDE1006 ' Naming Styles
         Get
-            Return _tmr.Enabled
+            Return _tmr IsNot Nothing AndAlso _tmr.Enabled
         End Get
         Set(value As Boolean)
             If value Then
