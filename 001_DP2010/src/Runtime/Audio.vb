@@ -115,6 +115,7 @@ Public Class Audio
         Set(ByVal value As Boolean)
             If value Then
                 ' Elapsed fires on a thread-pool thread, not the UI thread.
+                If _tmr IsNot Nothing Then _tmr.Dispose()
                 _tmr = New Timers.Timer(AutoRefreshRate)
                 _tmr.AutoReset = True
                 _tmr.Start()
