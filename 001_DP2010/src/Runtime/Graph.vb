@@ -180,6 +180,7 @@ Public Class Graph
             If value Then
                 ' Because _tmr is declared WithEvents, assigning a new timer wires its Elapsed
                 ' event to _tmr_Elapsed.
+                If Not _tmr Is Nothing Then _tmr.Dispose()
                 _tmr = New Timers.Timer(AutoRefreshRate)
                 _tmr.AutoReset = False
                 _tmr.Start()
