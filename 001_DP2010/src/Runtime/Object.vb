@@ -103,6 +103,7 @@ Public Class [Object]
 			If value Then
 				' The new timer takes AutoRefreshRate as it is now, so set the rate before
 				' enabling.
+				If _tmr IsNot Nothing Then _tmr.Dispose()
 				_tmr = New Timers.Timer(Me.AutoRefreshRate)
 				_tmr.AutoReset = True
 				_tmr.Start()
