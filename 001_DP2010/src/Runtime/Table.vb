@@ -249,6 +249,7 @@ Public Class Table
         End Get
         Set(value As Boolean)
             If value = True Then
+                If _tmr IsNot Nothing Then _tmr.Dispose()
                 If AutoRefreshRate = 0 Then
                     _tmr = New System.Timers.Timer(1000)
                 Else
