@@ -302,6 +302,7 @@ Public Class Textbox
                 ' Assigning a WithEvents field hooks _tmr_Elapsed to the new timer. The interval
                 ' is read once here, so later AutoRefreshRate changes do not reach a running
                 ' timer. The Alive setter may overwrite the interval with the scroll time.
+                If _tmr IsNot Nothing Then _tmr.Dispose()
                 _tmr = New Timers.Timer(AutoRefreshRate)
                 _tmr.AutoReset = True
                 _tmr.Start()
