@@ -118,6 +118,7 @@ Public Class Video
             If value = True Then
                 ' The interval is read only here, so changing AutoRefreshRate later does not
                 ' affect a running timer.
+                If _tmr IsNot Nothing Then _tmr.Dispose()
                 _tmr = New System.Timers.Timer(AutoRefreshRate)
                 _tmr.AutoReset = True
                 _tmr.Start()
