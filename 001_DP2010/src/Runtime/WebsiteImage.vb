@@ -148,6 +148,7 @@ Public Class WebsiteImage
         End Get
         Set(value As Boolean)
             If value Then
+                If _tmr IsNot Nothing Then _tmr.Dispose()
                 _tmr = New System.Timers.Timer(AutoRefreshRate)
                 _tmr.AutoReset = True
                 _tmr.Start()
