@@ -362,7 +362,7 @@ Public Class WebsiteImage
     Public Sub BreakLink()
         Try
             If _Shape IsNot Nothing Then
-                _Shape.LinkFormat.Update()
+                _Shape.LinkFormat.BreakLink()
             End If
         Catch
         End Try
