@@ -182,6 +182,27 @@ Public Class FunctionsTests
         Assert.Equal("Sales", HyperlinkDisplayText("Sales"))
     End Sub
 
+    ''' <summary>
+    ''' A scrolling Graph fills its page from StartFillingRowsAt, one data row a sheet row.
+    ''' </summary>
+    <Fact>
+    Public Sub AScrollingGraphFillsItsFirstPage()
+        Dim Pres As PowerPoint.Presentation = Nothing
+        NewTextbox(Pres)
+        Dim GraphShape As PowerPoint.Shape = Pres.Slides(1).Shapes.AddOLEObject(ClassName:="MSGraph.Chart.8")
+        Dim Scroll As New DP2010.Design.SlideDataConnection(Pres.Slides(1), 4)
+        Scroll.ScrollEnabled = True
+        Scroll.ScrollStep = 2
+        Dim Slide As New DP2010.Slide(Pres, 1)
+        Slide.SlideDataConnections = New List(Of DP2010.Design.SlideDataConnection) From {Scroll}
+        Dim Graph As New DP2010.Runtime.Graph(False, GraphShape, 4, True, False, False, False, 2, 1, Sales(), 16)
+        Graph.SlideProperties = Slide
+        Graph.Apply()
+        Dim DataSheet As Microsoft.Office.Interop.Graph.DataSheet = CType(GraphShape.OLEFormat.Object, Microsoft.Office.Interop.Graph.Chart).Application.DataSheet
+        Assert.Equal({"Region", "North", "South", ""}, {DataSheet.Cells(1, 1).Value, DataSheet.Cells(2, 1).Value, DataSheet.Cells(3, 1).Value, DataSheet.Cells(4, 1).Value})
+        Assert.Equal("300", CStr(DataSheet.Cells(3, 2).Value))
+    End Sub
+
 End Class
 
 ''' <summary>
