@@ -203,6 +203,22 @@ Public Class FunctionsTests
         Assert.Equal("300", CStr(DataSheet.Cells(3, 2).Value))
     End Sub
 
+    ''' <summary>
+    ''' A width meter maps its minimum to no width and its maximum to the maximum size.
+    ''' </summary>
+    <Fact>
+    Public Sub AWidthMeterScalesFromItsMinimum()
+        Dim Pres As PowerPoint.Presentation = Nothing
+        Dim Shp As PowerPoint.Shape = NewTextbox(Pres)
+        Dim Meter As New DP2010.Runtime.Meter(False, "", Shp, 4, "Amount", 3, 0, 0, DP2010.Design.Meter.enumMeterSetProperty.Width, 1, False,
+                                              50, 150, 200, False, 0, 0, 0, False, 0, 0, 0, 0, Sales())
+        Dim SetProperty As DP2010.Design.Meter.enumMeterSetProperty
+        Dim Width As Double
+        Meter.Apply(SetProperty, Width, 0)
+        ' Row 3 holds 120: 70 of the 100 between 50 and 150.
+        Assert.Equal(140.0, Width, 6)
+    End Sub
+
 End Class
 
 ''' <summary>
