@@ -219,6 +219,17 @@ Public Class FunctionsTests
         Assert.Equal(140.0, Width, 6)
     End Sub
 
+    ''' <summary>
+    ''' Text that is no number keeps its text under a number format, as under no format.
+    ''' </summary>
+    <Fact>
+    Public Sub CellFormattingKeepsTextThatIsNoNumber()
+        Dim Number As New DP2010.Design.Formatting.CellFormatting
+        Number.Type = DP2010.Design.Formatting.enumCellFormatType.Number
+        Assert.Equal("n/a", Number.FormatValue("n/a"))
+        Assert.Equal("n/a", New DP2010.Design.Formatting.CellFormatting().FormatValue("n/a"))
+    End Sub
+
 End Class
 
 ''' <summary>
