@@ -177,4 +177,26 @@ Public Class RibbonJobTests
         _Pres.Close()
     End Sub
 
+    ''' <summary>
+    ''' A snapshot repeats a two-slide scroll-over block once for each further page of its data.
+    ''' </summary>
+    <Fact>
+    Public Sub ASnapshotRepeatsAScrollOverBlockForEachPage()
+        _Pres.Slides.Add(2)
+        _Pres.SaveAs(Path.Combine(Path.GetTempPath(), "RibbonJobTests.pptx"))
+        Dim Scroll As New Design.SlideDataConnection(_Pres.Slides(1), 2)
+        Scroll.ScrollEnabled = True
+        Scroll.ScrollStep = 1
+        Scroll.ScrollOverPages = 2
+        Dim Slide As New Slide(_Pres, 1)
+        Slide.SlideDataConnections = New List(Of Design.SlideDataConnection) From {Scroll}
+        DPFW.DataServer.AddServer(New Presentation(_Pres, DPFW.DataServer))
+        Dim Snapshot As PowerPoint.Presentation = New Runtime.Snapshot().GenerateSnapshot(_AddIn.App, _Pres, DPFW.DataServer, False, False)
+        Assert.Equal(4, Snapshot.Slides.Count)
+        Assert.Equal({"North", "South"}, {Snapshot.Slides(1).Shapes(1).TextFrame.TextRange.Text, Snapshot.Slides(3).Shapes(1).TextFrame.TextRange.Text})
+        Snapshot.Close()
+        IO.File.Delete(Snapshot.FullName)
+        _Pres.Close()
+    End Sub
+
 End Class
