@@ -142,6 +142,30 @@ Public Class RibbonJobTests
         _Pres.Close()
     End Sub
 
+    Private Function ChartTable() As DataTable
+        Dim Table As New DataTable()
+        Table.Columns.Add("Region")
+        Table.Columns.Add("Total", GetType(Double))
+        Table.Rows.Add("North", 12.5)
+        Table.Rows.Add("South", 7)
+        Table.Rows.Add("East", 3)
+        Return Table
+    End Function
+
+    <Fact>
+    Public Sub ScrollingPastTheLastRowBlanksTheRowsOfTheEarlierPage()
+        Dim ChartShape As PowerPoint.Shape = _Pres.Slides(1).Shapes.AddChart2()
+        Dim SlideProps As New Slide(_Pres, 1)
+        SlideProps.SlideDataConnections = New List(Of Design.SlideDataConnection) From {New Design.SlideDataConnection(_Pres.Slides(1), 2) With {.ScrollEnabled = True, .ScrollStep = 2, .ScrollTime = 1}}
+        Dim Chart As New Runtime.Chart(False, ChartShape, 2, False, False, False, False, 2, 1, False, False, ChartTable(), 16, False)
+        Chart.SlideProperties = SlideProps
+        Chart.Apply()
+        Chart.ScrollNextWorker()
+        Dim Sheet As Object = ChartShape.Chart.ChartData.Workbook.Worksheets(1)
+        Assert.Equal({"East", "3", "", ""}, {CStr(Sheet.Cells(2, 1).Value), CStr(Sheet.Cells(2, 2).Value), CStr(Sheet.Cells(3, 1).Value), CStr(Sheet.Cells(3, 2).Value)})
+        _Pres.Close()
+    End Sub
+
     ''' <summary>
     ''' Inspect marks the message of a text box bound to a column the table lacks as an error.
     ''' </summary>
