@@ -166,6 +166,17 @@ Public Class RibbonJobTests
         _Pres.Close()
     End Sub
 
+    <Fact>
+    Public Sub BlankOnSaveEmptiesEveryColumnTheChartFilled()
+        Dim ChartShape As PowerPoint.Shape = _Pres.Slides(1).Shapes.AddChart2()
+        Dim Chart As New Runtime.Chart(False, ChartShape, 2, False, False, False, False, 2, 1, False, False, ChartTable(), 16, False)
+        Chart.Apply()
+        Chart.BlankOnSave_Set()
+        Dim Sheet As Object = ChartShape.Chart.ChartData.Workbook.Worksheets(1)
+        Assert.Equal({"", "", "", ""}, {CStr(Sheet.Cells(2, 1).Value), CStr(Sheet.Cells(2, 2).Value), CStr(Sheet.Cells(4, 1).Value), CStr(Sheet.Cells(4, 2).Value)})
+        _Pres.Close()
+    End Sub
+
     ''' <summary>
     ''' Inspect marks the message of a text box bound to a column the table lacks as an error.
     ''' </summary>
