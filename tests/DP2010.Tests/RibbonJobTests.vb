@@ -177,6 +177,23 @@ Public Class RibbonJobTests
         _Pres.Close()
     End Sub
 
+    <Fact>
+    Public Sub AChartAlreadyQueuedLeavesTheOtherChartsBusyFlagAndQueueEntry()
+        Dim ChartShape As PowerPoint.Shape = _Pres.Slides(1).Shapes.AddChart2()
+        Dim Chart As New Runtime.Chart(False, ChartShape, 2, False, False, False, False, 2, 1, False, False, ChartTable(), 16, False)
+        ChartProcessingList.Add(Nothing, ChartShape.Name)
+        ChartProcessingBusy = True
+        Try
+            Chart.Apply()
+            Assert.True(ChartProcessingBusy)
+            Assert.True(ChartProcessingList.Contains(ChartShape.Name))
+        Finally
+            ChartProcessingBusy = False
+            ChartProcessingList.Remove(ChartShape.Name)
+        End Try
+        _Pres.Close()
+    End Sub
+
     ''' <summary>
     ''' Inspect marks the message of a text box bound to a column the table lacks as an error.
     ''' </summary>
