@@ -244,6 +244,7 @@ Public Class MySQL
         Set(ByVal Value As Boolean)
             _AutoRefresh = Value
             If _AutoRefresh = True Then
+                If Me._tmrRefresh IsNot Nothing Then _tmrRefresh.Dispose()
                 Me._tmrRefresh = New Timers.Timer
                 ' RefreshRate is in seconds and Interval in milliseconds, so 60 becomes 60000.
                 ' Interval must be above 0, or the timer throws.
