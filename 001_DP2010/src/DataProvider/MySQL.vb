@@ -857,6 +857,7 @@ Public Class MySQL
                 End If
             End SyncLock
         Catch ex As Exception
+            LogMessageToFile("Timer refresh failed: " & ex.Message)
             Throw New Exception(ex.Message)
         Finally
             ' The timer is restarted only while AutoRefresh is still on, so switching it off stops
