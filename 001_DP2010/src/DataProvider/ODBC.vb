@@ -907,6 +907,7 @@ Public Class ODBC
                 If _Randomize AndAlso _Data IsNot dtBefore Then RandomizeRows()
             End SyncLock
         Catch ex As Exception
+            LogMessageToFile("Timer refresh failed: " & ex.Message)
             Throw New Exception(ex.Message)
         Finally
             ' The timer is restarted only while AutoRefresh is still True, so setting it to False
