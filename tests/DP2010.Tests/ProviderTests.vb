@@ -178,4 +178,30 @@ Public Class ProviderTests
         End Using
     End Sub
 
+    <Theory>
+    <InlineData(GetType(DP2010.DataProvider.MicrosoftSQLServer))>
+    <InlineData(GetType(DP2010.DataProvider.MySQL))>
+    <InlineData(GetType(DP2010.DataProvider.ODBC))>
+    <InlineData(GetType(DP2010.DataProvider.Oracle))>
+    Public Sub ANoRefreshWindowPastMidnightKeepsTheDataAfterMidnight(ProviderType As Type)
+        Dim Provider As Object = Activator.CreateInstance(ProviderType, NewPresentation(), True, Nothing, "")
+        Provider.SQL = "Sales"
+        Dim Cached As New DataTable
+        Cached.Columns.Add("Region")
+        Cached.Rows.Add("North")
+        Call New DP2010.Cache().WriteCache(Provider.GUID, "", "", True, 60, Cached)
+        Assert.Equal(1, Provider.GetData().Rows.Count)
+        ' The window runs from an hour from now round the clock to half an hour from now, so it
+        ' crosses midnight and now lies in its part after midnight (before 23:00).
+        Dim Minutes As Integer = Now.Hour * 60 + Now.Minute
+        Provider.DoNotRefreshBetween = True
+        Provider.DoNotRefreshBetweenBegin = (Minutes + 60) Mod 1440
+        Provider.DoNotRefreshBetweenEnd = (Minutes + 30) Mod 1440
+
+        ' No server is here: a query would fail, or leave no data.
+        Provider.Refresh(True)
+
+        Assert.Equal("North", Provider.GetData().Rows(0)("Region"))
+    End Sub
+
 End Class
