@@ -204,4 +204,14 @@ Public Class ProviderTests
         Assert.Equal("North", Provider.GetData().Rows(0)("Region"))
     End Sub
 
+    <Fact>
+    Public Sub AnODBCPasswordWithASemicolonIsBracedInTheConnectionString()
+        Dim Provider As New DP2010.DataProvider.ODBC(NewPresentation(), False, Nothing, "")
+        Provider.Server = "Sales"
+        Provider.Username = "ann"
+        Provider.Password = "pa;ss"
+
+        Assert.Equal("DSN=Sales;Uid=ann;Pwd={pa;ss};", Provider.ConnectionString())
+    End Sub
+
 End Class
