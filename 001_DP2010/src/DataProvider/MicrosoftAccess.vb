@@ -280,6 +280,7 @@ Public Class MicrosoftAccess
             _AutoRefresh = Value
             ' Start of stop the autorefresh
             If _AutoRefresh Then
+                If Not _tmrRefresh Is Nothing Then _tmrRefresh.Dispose()
                 _tmrRefresh = New System.Timers.Timer
                 ' RefreshRate is in seconds, so 60 becomes 60000 ms.
                 _tmrRefresh.Interval = _RefreshRate * 1000
