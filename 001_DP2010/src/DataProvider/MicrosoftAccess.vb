@@ -747,7 +747,8 @@ Public Class MicrosoftAccess
                     Dim iBetweenEndInMinutes As Double = DoNotRefreshBetweenEnd
                     ' Times are minutes since local midnight. When the window crosses midnight,
                     ' 1440 is added to the end: begin 1320 and end 360 give a range of 1320 to
-                    ' 1800.
+                    ' 1800, and a time before the begin, such as 120, is moved to 1560.
+                    If iBetweenEndInMinutes < iBetweenStartInMinutes And iNowInMinutes < iBetweenStartInMinutes Then iNowInMinutes = iNowInMinutes + 1440
                     If iBetweenEndInMinutes < iBetweenStartInMinutes Then iBetweenEndInMinutes = iBetweenEndInMinutes + 1440
 
                     If iBetweenStartInMinutes <= iNowInMinutes And iNowInMinutes <= iBetweenEndInMinutes Then
