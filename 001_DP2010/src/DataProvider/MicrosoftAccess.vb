@@ -806,27 +806,31 @@ Public Class MicrosoftAccess
             If Not connectionstring Is Nothing Then
                 If Not sql Is Nothing Then
                     sqlConnection = New OleDbConnection(connectionstring)
-                    sqlConnection.Open()
+                    Try
+                        sqlConnection.Open()
 
-                    Dim sqlCommand As New OleDbCommand
-                    sqlCommand.Connection = sqlConnection
-                    ' Uses the property, so a stored 0 becomes 30 seconds.
-                    sqlCommand.CommandTimeout = QueryTimeOut
-                    If Not TableDirect Then
-                        sqlCommand.CommandType = System.Data.CommandType.Text
-                        ' Free SQL first has presentation variables substituted by
-                        ' SQLUseVariables.
-                        sqlCommand.CommandText = modFunctions.SQLUseVariables(_PresentationFilename, sql, _Variables, enumConnectionTypes.MicrosoftAccess)
-                    Else
-                        sqlCommand.CommandType = System.Data.CommandType.Text
-                        ' In table-direct mode the SQL field holds a table or view name, such as
-                        ' one returned by DataObjects, and no variable substitution is done. Access
-                        ' names may hold spaces, so the name is put in brackets.
-                        sqlCommand.CommandText = "SELECT * FROM [" & sql & "]"
-                    End If
-                    Dim sqlAdapter As New OleDbDataAdapter(sqlCommand)
-                    sqlAdapter.Fill(setData)
-                    sqlConnection.Close()
+                        Dim sqlCommand As New OleDbCommand
+                        sqlCommand.Connection = sqlConnection
+                        ' Uses the property, so a stored 0 becomes 30 seconds.
+                        sqlCommand.CommandTimeout = QueryTimeOut
+                        If Not TableDirect Then
+                            sqlCommand.CommandType = System.Data.CommandType.Text
+                            ' Free SQL first has presentation variables substituted by
+                            ' SQLUseVariables.
+                            sqlCommand.CommandText = modFunctions.SQLUseVariables(_PresentationFilename, sql, _Variables, enumConnectionTypes.MicrosoftAccess)
+                        Else
+                            sqlCommand.CommandType = System.Data.CommandType.Text
+                            ' In table-direct mode the SQL field holds a table or view name, such as
+                            ' one returned by DataObjects, and no variable substitution is done. Access
+                            ' names may hold spaces, so the name is put in brackets.
+                            sqlCommand.CommandText = "SELECT * FROM [" & sql & "]"
+                        End If
+                        Dim sqlAdapter As New OleDbDataAdapter(sqlCommand)
+                        sqlAdapter.Fill(setData)
+                        sqlConnection.Close()
+                    Finally
+                        sqlConnection.Dispose()
+                    End Try
 
                     If setData.Tables.Count > 0 Then
                         setData = modFunctions.TextReplacements(setData)
