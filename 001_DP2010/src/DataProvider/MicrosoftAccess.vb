@@ -92,6 +92,7 @@ Public Class MicrosoftAccess
 #Region " Timer Init"
     ' Timer
     Private WithEvents _tmrRefresh As System.Timers.Timer
+    Private ReadOnly _SyncRoot As New Object
 #End Region
 
 #Region " Variables"
@@ -668,6 +669,7 @@ Public Class MicrosoftAccess
 
 #Region " OpenData"
     Public Function GetData() As DataTable
+        SyncLock _SyncRoot
         ' Use the data cache?
         If _Data Is Nothing And _UseDataCaching And _ContinuousRefresh Then
             Dim cache As New Cache
@@ -692,11 +694,13 @@ Public Class MicrosoftAccess
         End If
 
         Return _Data
+        End SyncLock
     End Function
 
     Public Sub Refresh(ByVal Forced As Boolean)
         ' A non-forced call with continuous refresh off clears any pending change flagged by a
         ' property setter. GetData still loads when no data exists yet.
+        SyncLock _SyncRoot
         _NeedsRefresh = False
 
         ' Load data if none loaded yet
@@ -717,6 +721,7 @@ Public Class MicrosoftAccess
 
         ' Get that new data!
         GetData()
+        End SyncLock
     End Sub
 
     Public Sub RandomizeRows()
@@ -867,13 +872,15 @@ Public Class MicrosoftAccess
 
 #Region " Timer"
     ''' <summary>
-    ''' System.Timers.Timer raises Elapsed on a thread-pool thread, so this load runs alongside
-    ''' calls from other threads. It calls OpenData directly, so rows are not shuffled here and a
-    ''' randomized query raises no NewData event on this path.
+    ''' System.Timers.Timer raises Elapsed on a thread-pool thread; the load holds _SyncRoot, so
+    ''' GetData and Refresh on other threads wait for it. It calls OpenData directly, so rows are
+    ''' not shuffled here and a randomized query raises no NewData event on this path.
     ''' </summary>
     Private Sub _tmrRefresh_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles _tmrRefresh.Elapsed
         Try
-            OpenData()
+            SyncLock _SyncRoot
+                OpenData()
+            End SyncLock
         Catch ex As Exception
             Throw New System.Exception(ex.Message)
         Finally
