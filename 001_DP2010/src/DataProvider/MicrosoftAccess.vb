@@ -873,13 +873,15 @@ Public Class MicrosoftAccess
 #Region " Timer"
     ''' <summary>
     ''' System.Timers.Timer raises Elapsed on a thread-pool thread; the load holds _SyncRoot, so
-    ''' GetData and Refresh on other threads wait for it. It calls OpenData directly, so rows are
-    ''' not shuffled here and a randomized query raises no NewData event on this path.
+    ''' GetData and Refresh on other threads wait for it. New data of a randomized query is
+    ''' shuffled here, and RandomizeRows raises NewData for it.
     ''' </summary>
     Private Sub _tmrRefresh_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles _tmrRefresh.Elapsed
         Try
             SyncLock _SyncRoot
+                Dim previousData As DataTable = _Data
                 OpenData()
+                If _Randomize AndAlso _Data IsNot previousData Then RandomizeRows()
             End SyncLock
         Catch ex As Exception
             Throw New System.Exception(ex.Message)
