@@ -945,10 +945,11 @@ Public Class JSONFile
           Dim myStop As Double = DoNotRefreshBetweenEnd
 
           ' When end is earlier than begin, 1440 is added, so 22:00 to 06:00 (1320 to 360) becomes
-          ' 1320 to 1800, and 23:00 (1380) falls inside.
+          ' 1320 to 1800, and 23:00 (1380) falls inside; so does 02:00, moved from 120 to 1560.
           If myStop < myStart Then
             'Time roles over midnight
             myStop = myStop + 1440
+            If myNow < myStart Then myNow = myNow + 1440
           End If
 
           If myStart <= myNow And myNow <= myStop Then
