@@ -682,6 +682,7 @@ Public Class Twitter
                     Dim endTime As Double = DoNotRefreshBetweenEnd
                     If endTime < startTime Then
                         endTime += 1440
+                        If nowTime < startTime Then nowTime += 1440
                     End If
                     If startTime <= nowTime And nowTime <= endTime Then
                         LogMessageToFile("Not refreshing the data because of refresh sleep setting. ")
