@@ -735,7 +735,9 @@ Public Class GoogleSheets
                     Dim iDoNotRefreshBetweenBegin As Double = _DoNotRefreshBetweenBegin
                     Dim iDoNotRefreshBetweenEnd As Double = _DoNotRefreshBetweenEnd
                     ' A window that crosses midnight is unrolled. A begin of 1320 (22:00) and an
-                    ' end of 360 (06:00) become 1320 to 1800, so 23:00 (1380) is skipped.
+                    ' end of 360 (06:00) become 1320 to 1800, so 23:00 (1380) is skipped, and so is
+                    ' 02:00, moved from 120 to 1560.
+                    If iDoNotRefreshBetweenEnd < iDoNotRefreshBetweenBegin And iMinutesNow < iDoNotRefreshBetweenBegin Then iMinutesNow += 1440
                     If iDoNotRefreshBetweenEnd < iDoNotRefreshBetweenBegin Then iDoNotRefreshBetweenEnd += 1440
                     If iDoNotRefreshBetweenBegin <= iMinutesNow And iMinutesNow <= iDoNotRefreshBetweenEnd Then
                         LogMessageToFile("Not refreshing the data because of refresh sleep setting. ")
