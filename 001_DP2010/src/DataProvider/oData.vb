@@ -915,9 +915,11 @@ Public Class oData
                     Dim Begin As Double = DoNotRefreshBetweenBegin
                     Dim Stop_Renamed As Double = DoNotRefreshBetweenEnd
                     ' An end before the begin is moved into the next day. For example, 22:00 to
-                    ' 06:00 becomes 1320 to 1800. Both ends of the window are inclusive.
+                    ' 06:00 becomes 1320 to 1800, and 02:00 then counts as 1560. Both ends of the
+                    ' window are inclusive.
                     If Stop_Renamed < Begin Then
                         Stop_Renamed = Stop_Renamed + 24 * 60
+                        If NowMinutes < Begin Then NowMinutes = NowMinutes + 24 * 60
                     End If
                     If Begin <= NowMinutes And NowMinutes <= Stop_Renamed Then
                         LogMessageToFile("Not refreshing the data because of refresh sleep setting. ")
