@@ -715,11 +715,13 @@ Public Class DynamicNewsV2
             Try
                 ' Quiet hours apply only once data is loaded, so the first load always fetches.
                 ' Times are minutes since local midnight. For example, begin 1320 (22:00) and end
-                ' 360 (06:00) become 1320 to 1800, and 23:00 (1380) falls inside.
+                ' 360 (06:00) become 1320 to 1800, and 23:00 (1380) falls inside, as does 02:00
+                ' (120, moved to 1560).
                 If _DoNotRefreshBetween And (_Data IsNot Nothing) Then
                     Dim nowApplication As Double = Now.Hour * 60 + Now.Minute
                     Dim beginSleep As Double = DoNotRefreshBetweenBegin
                     Dim endSleep As Double = DoNotRefreshBetweenEnd
+                    If endSleep < beginSleep And nowApplication < beginSleep Then nowApplication = nowApplication + 24 * 60
                     If endSleep < beginSleep Then endSleep = endSleep + 24 * 60
                     If (beginSleep <= nowApplication) And (nowApplication <= endSleep) Then
                         LogMessageToFile("Not refreshing the data because of refresh sleep setting. ")
