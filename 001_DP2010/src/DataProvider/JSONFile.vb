@@ -784,6 +784,7 @@ Public Class JSONFile
       _AutoRefresh = Value
       If _AutoRefresh = True Then
 
+        If _tmrRefresh IsNot Nothing Then _tmrRefresh.Dispose()
         _tmrRefresh = New System.Timers.Timer
         ' RefreshRate is in seconds, e.g. 60 gives 60000 ms. The interval is fixed when the timer
         ' is created, so later RefreshRate changes do not reach a running timer.
