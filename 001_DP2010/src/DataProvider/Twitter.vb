@@ -259,6 +259,7 @@ Public Class Twitter
             _AutoRefresh = Value
 
             If _AutoRefresh Then
+                If _tmrRefresh IsNot Nothing Then _tmrRefresh.Dispose()
                 _tmrRefresh = New Timers.Timer
                 _tmrRefresh.Interval = _RefreshRate * 1000
                 _tmrRefresh.Start()
