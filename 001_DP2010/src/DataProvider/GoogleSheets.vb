@@ -297,6 +297,7 @@ Public Class GoogleSheets
 
             _AutoRefresh = value
             If _AutoRefresh Then
+                If _tmrRefresh IsNot Nothing Then _tmrRefresh.Dispose()
                 _tmrRefresh = New Timers.Timer
                 ' RefreshRate is in seconds, so 60 becomes 60000 ms. The interval is set only
                 ' here, so a later RefreshRate change does not reach a running timer.
