@@ -697,8 +697,9 @@ Public Class oData
         Set(ByVal Value As Boolean)
             _AutoRefresh = Value
             If _AutoRefresh Then
-                ' Each enable creates a new timer, and WithEvents moves the Elapsed handler to it.
-                ' Disabling stops the timer but keeps the object.
+                ' Each enable disposes the old timer and creates a new one, and WithEvents moves
+                ' the Elapsed handler to it. Disabling stops the timer but keeps the object.
+                If _tmrRefresh IsNot Nothing Then _tmrRefresh.Dispose()
                 _tmrRefresh = New Timers.Timer
                 ' The interval is in milliseconds, so a RefreshRate of 60 gives 60000. It is taken
                 ' when the timer is enabled, so a later RefreshRate change reaches the timer only
