@@ -258,6 +258,7 @@ Public Class DynamicNewsV2
             ' The interval is RefreshRate seconds in milliseconds, taken at this moment; for
             ' example, 60 gives 60000. Changing RefreshRate later does not change a running timer.
             If _AutoRefresh Then
+                If _tmrRefresh IsNot Nothing Then _tmrRefresh.Dispose()
                 _tmrRefresh = New System.Timers.Timer
                 _tmrRefresh.Interval = _RefreshRate * 1000
                 _tmrRefresh.Start()
