@@ -735,8 +735,9 @@ Public Class Twitter
     End Function
 
     Private Function OpenDataWork() As System.Data.DataTable
+        Dim myConnection As CData.Twitter.TwitterConnection = Nothing
         Try
-            Dim myConnection As New CData.Twitter.TwitterConnection(TwitterConnectionString)
+            myConnection = New CData.Twitter.TwitterConnection(TwitterConnectionString)
             myConnection.RuntimeLicense = "YOUR_CDATA_RUNTIME_LICENSE"
             myConnection.Open()
 
@@ -810,6 +811,8 @@ Public Class Twitter
         Catch ex As Exception
             LogMessageToFile("Twitter OpenDataWork " & ex.Message)
             Throw New Exception(ex.Message)
+        Finally
+            If myConnection IsNot Nothing Then myConnection.Close()
         End Try
 
         Return Nothing
