@@ -789,12 +789,13 @@ Public Class GoogleSheets
     End Sub
 
     Private Function OpenDataWork() As DataTable
+        Dim myConnection As CData.GoogleSheets.GoogleSheetsConnection = Nothing
         Try
 
             LogMessageToFile("Google Sheets OpenDataWork ")
 
             ' Header tells the provider whether the range's first row names the columns.
-            Dim myConnection As New CData.GoogleSheets.GoogleSheetsConnection(GoogleSheetsConnectionString() & ";Header=" & _FirstRowContainsFieldNames.ToString & ";Timeout=" & QueryTimeOut)
+            myConnection = New CData.GoogleSheets.GoogleSheetsConnection(GoogleSheetsConnectionString() & ";Header=" & _FirstRowContainsFieldNames.ToString & ";Timeout=" & QueryTimeOut)
             myConnection.RuntimeLicense = "YOUR_CDATA_RUNTIME_LICENSE"
             myConnection.Open()
 
@@ -859,6 +860,8 @@ Public Class GoogleSheets
             ' The message is logged first, then callers get a plain Exception that carries only
             ' that message.
             Throw New Exception(ex.Message)
+        Finally
+            If myConnection IsNot Nothing Then myConnection.Close()
         End Try
     End Function
 
