@@ -776,6 +776,7 @@ Public Class JSONFile
   '----------------------Automatic refresh----------------
 
   Private WithEvents _tmrRefresh As System.Timers.Timer
+  Private ReadOnly _SyncRoot As New Object
   Public Property AutoRefresh() As Boolean
     Get
       Return _AutoRefresh
@@ -876,6 +877,7 @@ Public Class JSONFile
   End Function
 
   Public Function GetData() As DataTable
+    SyncLock _SyncRoot
 
     ' The cache is read only before any data is loaded, and only with both caching and continuous
     ' refresh on. A hit clears _NeedsRefresh so this call does not download.
@@ -898,9 +900,11 @@ Public Class JSONFile
 
     Return _Data
 
+    End SyncLock
   End Function
 
   Public Sub Refresh(ByVal Forced As Boolean)
+    SyncLock _SyncRoot
     ' The flag is cleared first, so property changes made since the last load are dropped unless
     ' Forced is set or the refresh rate has elapsed.
     _NeedsRefresh = False
@@ -916,6 +920,7 @@ Public Class JSONFile
     End If
     ' get the data. It will check if necessary to refresh
     Me.GetData()
+    End SyncLock
   End Sub
 
   Public Sub RandomizeRows()
@@ -1180,7 +1185,9 @@ Public Class JSONFile
   ''' </summary>
   Private Sub _tmrRefresh_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles _tmrRefresh.Elapsed
     Try
-      OpenData()
+      SyncLock _SyncRoot
+        OpenData()
+      End SyncLock
     Catch ex As Exception
       Throw New Exception(ex.Message)
     Finally
