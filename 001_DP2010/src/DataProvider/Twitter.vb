@@ -77,6 +77,7 @@ Public Class Twitter
     Private _Variables As Collections.Specialized.NameValueCollection
 
     Private WithEvents _tmrRefresh As System.Timers.Timer
+    Private ReadOnly _SyncRoot As New Object
 
     Public Sub New(ByVal Presentation As Microsoft.Office.Interop.PowerPoint.Presentation, ByVal UseDataCaching As Boolean, ByVal PresentationProperties As Collections.Specialized.NameValueCollection, ByVal Tag As String)
         MyBase.New()
@@ -623,6 +624,7 @@ Public Class Twitter
     End Function
 
     Public Function GetData() As System.Data.DataTable
+        SyncLock _SyncRoot
 
         If _Data Is Nothing And _UseDataCaching = True And _ContinuousRefresh = True Then
             Dim objCache As Cache = New Cache
@@ -641,9 +643,11 @@ Public Class Twitter
         End If
 
         Return _Data
+        End SyncLock
     End Function
 
     Public Sub Refresh(Forced As Boolean)
+        SyncLock _SyncRoot
         _NeedsRefresh = False
 
         If Forced Then
@@ -657,6 +661,7 @@ Public Class Twitter
         End If
 
         GetData()
+        End SyncLock
     End Sub
 
     Public Sub RandomizeRows()
@@ -870,7 +875,9 @@ Public Class Twitter
 
     Private Sub _tmrRefresh_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles _tmrRefresh.Elapsed
         Try
-            OpenData()
+            SyncLock _SyncRoot
+                OpenData()
+            End SyncLock
         Catch ex As Exception
             Throw New Exception(ex.Message)
         Finally
