@@ -102,6 +102,7 @@ Public Class GoogleSheets
     ''' WithEvents lets the Handles clause follow whichever timer instance is assigned.
     ''' </summary>
     Private WithEvents _tmrRefresh As Timers.Timer
+    Private ReadOnly _SyncRoot As New Object
 
     Public Property Variables() As System.Collections.Specialized.NameValueCollection
         Get
@@ -664,6 +665,7 @@ Public Class GoogleSheets
 
     'Used by a presentation to retreive the data from the data source (Triggered automaticly by a timer or manualy)
     Public Function GetData() As DataTable
+        SyncLock _SyncRoot
 
         ' The cache is read only while no data is held, and only when caching and continuous
         ' refresh are both on. A cache hit clears _NeedsRefresh, so no fetch follows.
@@ -685,9 +687,11 @@ Public Class GoogleSheets
 
         Return _Data
 
+        End SyncLock
     End Function
 
     Public Sub Refresh(ByVal Forced As Boolean)
+        SyncLock _SyncRoot
         ' A refresh flagged by a property setter is dropped here unless Forced is True or
         ' RefreshRate seconds have passed since the last refresh.
         _NeedsRefresh = False
@@ -704,6 +708,7 @@ Public Class GoogleSheets
             End If
         End If
         GetData()
+        End SyncLock
     End Sub
 
     Public Sub RandomizeRows()
@@ -872,7 +877,9 @@ Public Class GoogleSheets
     Private Sub _tmrRefresh_Elapsed(sender As Object, e As Timers.ElapsedEventArgs) Handles _tmrRefresh.Elapsed
         Try
             ' Timer refreshes call OpenData directly, so with Randomize on they raise no NewData.
-            OpenData()
+            SyncLock _SyncRoot
+                OpenData()
+            End SyncLock
         Catch ex As Exception
             Throw New Exception(ex.Message)
         Finally
