@@ -824,6 +824,7 @@ Public Class oData
     End Function
 
     Public Function GetData() As DataTable
+        SyncLock _SyncRoot
 
 
         ' The cache is consulted only when nothing is held, caching is on and continuous refresh
@@ -852,9 +853,11 @@ Public Class oData
 
         Return _Data
 
+        End SyncLock
     End Function
 
     Public Sub Refresh(ByVal Forced As Boolean)
+        SyncLock _SyncRoot
 
         ' The flag is cleared before being re-evaluated, so a pending reload requested by a
         ' property setter is dropped unless Forced is set or the refresh interval has passed.
@@ -873,6 +876,7 @@ Public Class oData
 
         GetData()
 
+        End SyncLock
     End Sub
 
     Public Sub RandomizeRows()
@@ -1210,7 +1214,9 @@ Public Class oData
     Private Sub _tmrRefresh_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles _tmrRefresh.Elapsed
         ' tmrRefresh_Elapsed runs on another thread, exceptions don't propagate
         Try
-            OpenData()
+            SyncLock _SyncRoot
+                OpenData()
+            End SyncLock
 
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -1247,6 +1253,7 @@ Public Class oData
 
 
     Private WithEvents _tmrRefresh As Timers.Timer
+    Private ReadOnly _SyncRoot As New Object
 
 End Class
 
