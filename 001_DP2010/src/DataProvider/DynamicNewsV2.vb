@@ -270,6 +270,7 @@ Public Class DynamicNewsV2
     End Property
 
     Private WithEvents _tmrRefresh As System.Timers.Timer
+    Private ReadOnly _SyncRoot As New Object
 
     Public Property RSSFeed As String
         Get
@@ -655,6 +656,7 @@ Public Class DynamicNewsV2
     End Property
 
     Public Function GetData() As DataTable
+        SyncLock _SyncRoot
         ' The cache is read only when nothing is in memory, caching is on and continuous refresh
         ' is on. A hit clears _NeedsRefresh, so the cached table is returned without fetching the
         ' feed.
@@ -675,9 +677,11 @@ Public Class DynamicNewsV2
         End If
 
         Return _Data
+        End SyncLock
     End Function
 
     Public Sub Refresh(Forced As Boolean)
+        SyncLock _SyncRoot
         ' This discards any flag set by the property setters. A non-forced call refetches only
         ' when continuous refresh is on and RefreshRate seconds have passed since the last fetch.
         ' For example, with a rate of 60 and a last fetch at 10:00:00 UTC, the refetch happens
@@ -689,6 +693,7 @@ Public Class DynamicNewsV2
             If _LastRefresh.AddSeconds(_RefreshRate) < Now.ToUniversalTime Then _NeedsRefresh = True
         End If
         GetData()
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -1410,13 +1415,15 @@ Public Class DynamicNewsV2
     End Function
 
     ''' <summary>
-    ''' This runs on a thread-pool thread, so OpenData can overlap with calls from other threads.
-    ''' The timer restarts only while AutoRefresh is on.
+    ''' This runs on a thread-pool thread; OpenData holds _SyncRoot, so calls from other threads
+    ''' wait for it. The timer restarts only while AutoRefresh is on.
     ''' </summary>
     Private Sub _tmrRefresh_Elapsed(sender As Object, e As System.Timers.ElapsedEventArgs) Handles _tmrRefresh.Elapsed
         Try
 
-            OpenData()
+            SyncLock _SyncRoot
+                OpenData()
+            End SyncLock
         Catch ex As Exception
             Throw New Exception(ex.Message)
         Finally
