@@ -876,7 +876,9 @@ Public Class Twitter
     Private Sub _tmrRefresh_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles _tmrRefresh.Elapsed
         Try
             SyncLock _SyncRoot
+                Dim previousData As DataTable = _Data
                 OpenData()
+                If _Randomize AndAlso _Data IsNot previousData Then RandomizeRows()
             End SyncLock
         Catch ex As Exception
             Throw New Exception(ex.Message)
