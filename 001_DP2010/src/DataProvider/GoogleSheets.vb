@@ -876,9 +876,11 @@ Public Class GoogleSheets
     ''' </summary>
     Private Sub _tmrRefresh_Elapsed(sender As Object, e As Timers.ElapsedEventArgs) Handles _tmrRefresh.Elapsed
         Try
-            ' Timer refreshes call OpenData directly, so with Randomize on they raise no NewData.
+            ' With Randomize on, new data is shuffled here and RandomizeRows raises NewData.
             SyncLock _SyncRoot
+                Dim previousData As DataTable = _Data
                 OpenData()
+                If _Randomize AndAlso _Data IsNot previousData Then RandomizeRows()
             End SyncLock
         Catch ex As Exception
             Throw New Exception(ex.Message)
