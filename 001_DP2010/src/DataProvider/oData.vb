@@ -1215,7 +1215,9 @@ Public Class oData
         ' tmrRefresh_Elapsed runs on another thread, exceptions don't propagate
         Try
             SyncLock _SyncRoot
+                Dim previousData As DataTable = _Data
                 OpenData()
+                If _Randomize AndAlso _Data IsNot previousData Then RandomizeRows()
             End SyncLock
 
         Catch ex As Exception
