@@ -1422,7 +1422,9 @@ Public Class DynamicNewsV2
         Try
 
             SyncLock _SyncRoot
+                Dim previousData As DataTable = _Data
                 OpenData()
+                If _Randomize AndAlso _Data IsNot previousData Then RandomizeRows()
             End SyncLock
         Catch ex As Exception
             Throw New Exception(ex.Message)
