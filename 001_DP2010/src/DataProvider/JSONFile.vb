@@ -1191,6 +1191,7 @@ Public Class JSONFile
         If _Randomize AndAlso _Data IsNot previousData Then RandomizeRows()
       End SyncLock
     Catch ex As Exception
+      LogMessageToFile("Timer refresh failed: " & ex.Message)
       Throw New Exception(ex.Message)
     Finally
       ' The timer is restarted only while AutoRefresh is still on, so setting it to False between
