@@ -1221,6 +1221,7 @@ Public Class oData
             End SyncLock
 
         Catch ex As Exception
+            LogMessageToFile("Timer refresh failed: " & ex.Message)
             Throw New Exception(ex.Message)
 
         Finally
