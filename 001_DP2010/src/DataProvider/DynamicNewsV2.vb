@@ -1427,6 +1427,7 @@ Public Class DynamicNewsV2
                 If _Randomize AndAlso _Data IsNot previousData Then RandomizeRows()
             End SyncLock
         Catch ex As Exception
+            LogMessageToFile("Timer refresh failed: " & ex.Message)
             Throw New Exception(ex.Message)
         Finally
             If _tmrRefresh IsNot Nothing AndAlso _AutoRefresh Then
