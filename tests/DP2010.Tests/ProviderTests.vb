@@ -7,7 +7,7 @@ Imports PowerPoint = Microsoft.Office.Interop.PowerPoint
 
 ''' <summary>
 ''' The feed and OData providers read what a small server on this machine (127.0.0.1) serves into
-''' the add-in's tables.
+''' the add-in's tables; the text file provider reads a file.
 ''' </summary>
 Public Class ProviderTests
 
@@ -212,6 +212,37 @@ Public Class ProviderTests
         Provider.Password = "pa;ss"
 
         Assert.Equal("DSN=Sales;Uid=ann;Pwd={pa;ss};", Provider.ConnectionString())
+    End Sub
+
+    Private Shared Function NewTextFile(Text As String) As DP2010.DataProvider.TextFile
+        Dim File As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString & ".csv")
+        IO.File.WriteAllText(File, Text)
+        Return New DP2010.DataProvider.TextFile(NewPresentation(), False, Nothing, "") With {.FileName = File, .FirstRowFieldNames = True, .Separator = ";"}
+    End Function
+
+    <Fact>
+    Public Sub TextFileNumberColumnsSideBySideAllBecomeNumbersInTheirOrder()
+        Dim Data As DataTable = NewTextFile("Region;Amount;Count;Note;Price" & vbLf & "North;5;2;a;7" & vbLf).GetData()
+
+        ' Number columns move behind the others, in the file's order.
+        Assert.Equal({"Region", "Note", "Amount", "Count", "Price"}, Data.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName).ToArray())
+        Assert.Equal({GetType(String), GetType(String), GetType(Double), GetType(Double), GetType(Double)}, Data.Columns.Cast(Of DataColumn).Select(Function(c) c.DataType).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub TextFileIsNotReadAgainInAQuietWindowThatCrossesMidnight()
+        Dim Provider As DP2010.DataProvider.TextFile = NewTextFile("Region" & vbLf & "North" & vbLf)
+        Assert.Equal("North", Provider.GetData().Rows(0)("Region"))
+        IO.File.WriteAllText(Provider.FileName, "Region" & vbLf & "South" & vbLf)
+
+        ' From an hour after now to half an hour after now the next day, e.g. 11:00 to 10:30.
+        Dim Minutes As Integer = Now.Hour * 60 + Now.Minute
+        Provider.DoNotRefreshBetween = True
+        Provider.DoNotRefreshBetweenBegin = (Minutes + 60) Mod 1440
+        Provider.DoNotRefreshBetweenEnd = (Minutes + 30) Mod 1440
+        Provider.Refresh(True)
+
+        Assert.Equal("North", Provider.GetData().Rows(0)("Region"))
     End Sub
 
 End Class
