@@ -245,4 +245,26 @@ Public Class ProviderTests
         Assert.Equal("North", Provider.GetData().Rows(0)("Region"))
     End Sub
 
+    <Fact>
+    Public Sub TextFileAutoRefreshWithRandomizeHandsOnTheChangedRows()
+        Dim Provider As DP2010.DataProvider.TextFile = NewTextFile("Region" & vbLf & "North" & vbLf)
+        Provider.Randomize = True
+        Provider.GetData()
+        Dim Arrived As New ManualResetEventSlim()
+        Dim Rows As DataTable = Nothing
+        AddHandler Provider.NewData, Sub(Data)
+                                         Rows = Data
+                                         Arrived.Set()
+                                     End Sub
+        IO.File.WriteAllText(Provider.FileName, "Region" & vbLf & "South" & vbLf)
+        Provider.RefreshRate = 0.1
+        Provider.AutoRefresh = True
+        Try
+            Assert.True(Arrived.Wait(5000))
+            Assert.Equal("South", Rows.Rows(0)("Region"))
+        Finally
+            Provider.Dispose()
+        End Try
+    End Sub
+
 End Class
