@@ -267,4 +267,14 @@ Public Class ProviderTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub TextFileWithAMalformedLineIsReleased()
+        Dim Provider As DP2010.DataProvider.TextFile = NewTextFile("Region" & vbLf & """North""x" & vbLf)
+        Provider.EnclosedInQuotes = True
+        Assert.ThrowsAny(Of Exception)(Function() Provider.GetData())
+        ' The file is no longer held open, so it can be opened for writing alone.
+        Using New IO.FileStream(Provider.FileName, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None)
+        End Using
+    End Sub
+
 End Class
