@@ -223,4 +223,39 @@ Public Class ConnectionDialogTests
         Assert.Equal(File, List(0).XMLFile.Filename)
     End Sub
 
+    ''' <summary>
+    ''' The licence check refuses the sheet here, so the options dialog opens without columns; its
+    ''' OK keeps the saved options.
+    ''' </summary>
+    <Fact>
+    Public Sub GoogleSheetsOptionsKeepTheSavedOptionsWhenTheSheetCantBeRead()
+        Dim Stored As DataServer.DataConnection = NewConnection(DataServer.enumConnectionTypes.GoogleSheets, DataServer.enumConnectionLevel.Query)
+        Stored.GoogleSheets.SortColumn1 = "Amount"
+        Stored.GoogleSheets.SortAD1 = "D"
+        Stored.GoogleSheets.FilterData = True
+        Stored.GoogleSheets.FilterString = "Amount > 3"
+        Stored.GoogleSheets.SpecialRowSelection = True
+        Stored.GoogleSheets.RowSelectionStartPosition = 2
+        Dim d As New GoogleSheets With {.DataConnection = Stored}
+        Dim Clicker As New Timer With {.Interval = 50}
+        AddHandler Clicker.Tick, Sub()
+                                     Dim o As ConnectionOptions = Application.OpenForms.OfType(Of ConnectionOptions).FirstOrDefault
+                                     If o Is Nothing Then Exit Sub
+                                     o.OK_Button.PerformClick()
+                                     If o.Visible Then o.Cancel_Button.PerformClick()
+                                 End Sub
+        Clicker.Start()
+        Try
+            GetType(GoogleSheets).GetMethod("ButtonAdvanced_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(d, {Nothing, EventArgs.Empty})
+        Finally
+            Clicker.Stop()
+        End Try
+        Dim c As DataServer.DataConnection = d.DataConnection
+        Assert.Equal("Amount", c.GoogleSheets.SortColumn1)
+        Assert.Equal("D", c.GoogleSheets.SortAD1)
+        Assert.Equal("Amount > 3", c.GoogleSheets.FilterString)
+        Assert.True(c.GoogleSheets.SpecialRowSelection)
+        Assert.Equal(2.0, c.GoogleSheets.RowSelectionStartPosition)
+    End Sub
+
 End Class
