@@ -277,4 +277,28 @@ Public Class ProviderTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Quiet hours from two minutes from now round midnight to one minute from now hold back a
+    ''' forced refresh: the cached table stays and nothing is fetched (the licence check would
+    ''' refuse a fetch here).
+    ''' </summary>
+    <Fact>
+    Public Sub QuietHoursAcrossMidnightHoldBackARefresh()
+        Dim Minutes As Integer = Now.Hour * 60 + Now.Minute
+        Dim Provider As New DP2010.DataProvider.GoogleCalendar(NewPresentation(), True)
+        Provider.GUID = Guid.NewGuid.ToString
+        Provider.Calendar = "Work"
+        Dim Cached As New DataTable
+        Cached.Columns.Add("Summary")
+        Cached.Rows.Add("Stand-up")
+        Call New DP2010.Cache().WriteCache(Provider.GUID, "", "", True, 600, Cached)
+        Provider.DoNotRefreshBetween = True
+        Provider.DoNotRefreshBetweenBegin = (Minutes + 2) Mod 1440
+        Provider.DoNotRefreshBetweenEnd = (Minutes + 1) Mod 1440
+
+        Assert.Equal("Stand-up", Provider.GetData().Rows(0)("Summary"))
+        Provider.Refresh(True)
+        Assert.Equal("Stand-up", Provider.GetData().Rows(0)("Summary"))
+    End Sub
+
 End Class
