@@ -301,4 +301,12 @@ Public Class ProviderTests
         Assert.Equal("Stand-up", Provider.GetData().Rows(0)("Summary"))
     End Sub
 
+    ''' <summary>
+    ''' January 2026 begins on a Thursday; its first Monday is the 5th, not a day of December.
+    ''' </summary>
+    <Fact>
+    Public Sub TheFirstMondayOfJanuaryIsInJanuary()
+        Assert.Equal(#1/5/2026#, DP2010.DataProvider.MicrosoftExchange.NthOf(#1/20/2026#, 1, DayOfWeek.Monday))
+    End Sub
+
 End Class
