@@ -1117,7 +1117,7 @@ Public Class JSONFile
         If _Header2Name <> "" And _Header2Value <> "" Then request.Headers.Add(_Header2Name, _Header2Value)
         If _Header3Name <> "" And _Header3Value <> "" Then request.Headers.Add(_Header3Name, _Header3Value)
         If _PostData <> "" Then
-          Dim data As Byte() = Encoding.ASCII.GetBytes(_PostData)
+          Dim data As Byte() = Encoding.UTF8.GetBytes(_PostData)
           request.ContentLength = data.Length
           Using stream = request.GetRequestStream()
             stream.Write(data, 0, data.Length)
