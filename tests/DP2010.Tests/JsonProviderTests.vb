@@ -69,4 +69,40 @@ Public Class JsonProviderTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The post data reaches the server as UTF-8, so accented letters survive; the server here
+    ''' answers with what it was sent.
+    ''' </summary>
+    <Fact>
+    Public Sub PostDataKeepsAccentedLetters()
+        Dim Probe As New TcpListener(IPAddress.Loopback, 0)
+        Probe.Start()
+        Dim URL As String = "http://127.0.0.1:" & CType(Probe.LocalEndpoint, IPEndPoint).Port & "/echo"
+        Probe.Stop()
+        Using Listener As New HttpListener
+            Listener.Prefixes.Add(URL.Substring(0, URL.LastIndexOf("/") + 1))
+            Listener.Start()
+            Dim Worker As New Thread(
+                Sub()
+                    Dim Context As HttpListenerContext = Listener.GetContext()
+                    Dim Body As New MemoryStream
+                    Context.Request.InputStream.CopyTo(Body)
+                    Context.Response.ContentType = "application/json"
+                    Context.Response.OutputStream.Write(Body.ToArray(), 0, CInt(Body.Length))
+                    Context.Response.Close()
+                End Sub)
+            Worker.IsBackground = True
+            Worker.Start()
+
+            Dim Provider As New DP2010.DataProvider.JSONFile(New PowerPoint.Application().Presentations.Add(), False, Nothing, "")
+            Provider.Filename = URL
+            Provider.DataTable = "item"
+            Provider.AuthenticationType = 4
+            Provider.PostData = "[{""city"":""Zürich""}]"
+            Provider.Refresh(True)
+
+            Assert.Equal("Zürich", Provider.GetData().Rows(0)("city"))
+        End Using
+    End Sub
+
 End Class
