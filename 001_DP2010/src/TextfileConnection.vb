@@ -417,7 +417,22 @@ Public Class TextfileConnection
             .DoNotRefreshBetweenEnd = _DoNotRefreshBetweenEnd,
             .RemoveHTML = _RemoveHTML,
             .RemoveLineFeeds = _RemoveLinefeeds,
-            .SortData = _SortData
+            .SortData = _SortData,
+            .SortColumn1 = _SortColumn1,
+            .SortColumn2 = _SortColumn2,
+            .SortColumn3 = _SortColumn3,
+            .SortAD1 = _SortAD1,
+            .SortAD2 = _SortAD2,
+            .SortAD3 = _SortAD3,
+            .SpecialRowSelection = _SpecialRowSelection,
+            .RowSelectionStartPosition = _RowSelectionStartPosition,
+            .RowSelectionNumberOfRows = _RowSelectionNumberOfRows,
+            .SpecialColumnSelection = _SpecialColumnSelection,
+            .ColumnSelection = _ColumnSelection,
+            .ColumnsRightToLeft = _ColumnsRightToLeft,
+            .RandomizeRows = _Randomize,
+            .Filter = _FilterData,
+            .FilterText = _FilterString
         }
 
         Try
@@ -471,16 +486,6 @@ Public Class TextfileConnection
                         .ComboBoxSortAD3.SelectedItem = 0
                     End If
                 End If
-
-                .SpecialRowSelection = _SpecialRowSelection
-                .RowSelectionStartPosition = _RowSelectionStartPosition
-                .RowSelectionNumberOfRows = _RowSelectionNumberOfRows
-                .SpecialColumnSelection = _SpecialColumnSelection
-                .ColumnSelection = _ColumnSelection
-                .ColumnsRightToLeft = _ColumnsRightToLeft
-                .RandomizeRows = _Randomize
-                .Filter = _FilterData
-                .FilterText = _FilterString
             End With
         Catch : Finally
             Cursor = Cursors.Default
