@@ -356,16 +356,12 @@ Partial Public Class Twitter
             l.Add("Created_At")
             l.Add("Text")
             ca.Columns = l
-            Dim dp As New DataProvider.Twitter(Globals.DataPoint.Application.ActivePresentation, False, Nothing, "")
-            dp.Selection = Selection
-            dp.FromUser = FromUser
-            dp.SearchTerm = SearchTerm
-            dp.ExcludeRetweets = ExcludeRetweets
-            dp.DownloadUserProfileImages = DownloadUserProfileImages
-            dp.DownloadFeaturedImages = DownloadFeaturedImages
-            ' Opens the feed synchronously, so the wait cursor stays up until the data has
-            ' arrived.
-            dp.OpenData()
+            ca.SortColumn1 = _SortColumn1
+            ca.SortColumn2 = _SortColumn2
+            ca.SortColumn3 = _SortColumn3
+            ca.SortAD1 = _SortAD1
+            ca.SortAD2 = _SortAD2
+            ca.SortAD3 = _SortAD3
 
             '6 Advanced Special Options
             ca.SpecialRowSelection = _SpecialRowSelection
@@ -378,6 +374,16 @@ Partial Public Class Twitter
             ca.RandomizeRows = _Randomize
             ca.Filter = _FilterData
             ca.FilterText = _FilterString
+            Dim dp As New DataProvider.Twitter(Globals.DataPoint.Application.ActivePresentation, False, Nothing, "")
+            dp.Selection = Selection
+            dp.FromUser = FromUser
+            dp.SearchTerm = SearchTerm
+            dp.ExcludeRetweets = ExcludeRetweets
+            dp.DownloadUserProfileImages = DownloadUserProfileImages
+            dp.DownloadFeaturedImages = DownloadFeaturedImages
+            ' Opens the feed synchronously, so the wait cursor stays up until the data has
+            ' arrived.
+            dp.OpenData()
 
             ca.DataTable = dp.GetData()
             ' A saved sort column is restored only if the combo lists it; a column absent from the
