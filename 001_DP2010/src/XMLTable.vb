@@ -323,8 +323,23 @@ Public Class XMLTable
             d.RemoveHTML = _RemoveHTML
             d.RemoveLineFeeds = _RemoveLinefeeds
             d.SortData = _SortData
+            d.SortColumn1 = _SortColumn1
+            d.SortColumn2 = _SortColumn2
+            d.SortColumn3 = _SortColumn3
+            d.SortAD1 = _SortAD1
+            d.SortAD2 = _SortAD2
+            d.SortAD3 = _SortAD3
+            d.SpecialRowSelection = _SpecialRowSelection
+            d.RowSelectionStartPosition = _RowSelectionStartPosition
+            d.RowSelectionNumberOfRows = _RowSelectionNumberOfRows
+            d.SpecialColumnSelection = _SpecialColumnSelection
+            d.ColumnSelection = _ColumnSelection
+            d.ColumnsRightToLeft = _ColumnsRightToLeft
+            d.RandomizeRows = _Randomize
+            d.Filter = _FilterData
+            d.FilterText = _FilterString
             ' With no table selected, SelectedItem is Nothing and this call throws. The empty
-            ' Catch then leaves d holding only the options copied above.
+            ' Catch then leaves d holding the options copied above.
             If Not dspreview Is Nothing AndAlso dspreview.Tables.Contains(ListBoxTables.SelectedItem.ToString) Then
                 d.DataTable = dspreview.Tables(ListBoxTables.SelectedItem.ToString)
                 ' A saved sort column is only selected when the combo box already lists it.
@@ -362,15 +377,6 @@ Public Class XMLTable
                         d.ComboBoxSortAD3.SelectedItem = 0
                     End If
                 End If
-                d.SpecialRowSelection = _SpecialRowSelection
-                d.RowSelectionStartPosition = _RowSelectionStartPosition
-                d.RowSelectionNumberOfRows = _RowSelectionNumberOfRows
-                d.SpecialColumnSelection = _SpecialColumnSelection
-                d.ColumnSelection = _ColumnSelection
-                d.ColumnsRightToLeft = _ColumnsRightToLeft
-                d.RandomizeRows = _Randomize
-                d.Filter = _FilterData
-                d.FilterText = _FilterString
             End If
         Catch
         Finally
