@@ -405,6 +405,21 @@ Public Class MicrosoftYammerList
             adv.RemoveHTML = _RemoveHTML
             adv.RemoveLineFeeds = _RemoveLinefeeds
             adv.SortData = _SortData
+            adv.SortColumn1 = _SortColumn1
+            adv.SortColumn2 = _SortColumn2
+            adv.SortColumn3 = _SortColumn3
+            adv.SortAD1 = _SortAD1
+            adv.SortAD2 = _SortAD2
+            adv.SortAD3 = _SortAD3
+            adv.SpecialRowSelection = _SpecialRowSelection
+            adv.RowSelectionStartPosition = _RowSelectionStartPosition
+            adv.RowSelectionNumberOfRows = _RowSelectionNumberOfRows
+            adv.SpecialColumnSelection = _SpecialColumnSelection
+            adv.ColumnSelection = _ColumnSelection
+            adv.ColumnsRightToLeft = _ColumnsRightToLeft
+            adv.RandomizeRows = _Randomize
+            adv.Filter = _FilterData
+            adv.FilterText = _FilterString
 
             'get a data table
             Dim p As New DataProvider.MicrosoftYammer(Globals.DataPoint.Application.ActivePresentation, False, Nothing, Nothing)
@@ -454,17 +469,6 @@ Public Class MicrosoftYammerList
                     adv.ComboBoxSortAD3.SelectedItem = CObj(0)
                 End If
             End If
-
-            adv.SpecialRowSelection = _SpecialRowSelection
-            adv.RowSelectionStartPosition = _RowSelectionStartPosition
-            adv.RowSelectionNumberOfRows = _RowSelectionNumberOfRows
-            adv.SpecialColumnSelection = _SpecialColumnSelection
-            adv.ColumnSelection = _ColumnSelection
-            adv.ColumnsRightToLeft = _ColumnsRightToLeft
-            adv.RandomizeRows = _Randomize
-            adv.RandomizeRows = _Randomize
-            adv.Filter = _FilterData
-            adv.FilterText = _FilterString
         Catch
         Finally
             Me.Cursor = Cursors.Default
