@@ -336,12 +336,27 @@ Public Class oDataTable
         dsForm.RemoveHTML = _RemoveHTML
         dsForm.RemoveLineFeeds = _RemoveLinefeeds
         dsForm.SortData = _SortData
+        dsForm.SortColumn1 = _SortColumn1
+        dsForm.SortColumn2 = _SortColumn2
+        dsForm.SortColumn3 = _SortColumn3
+        dsForm.SortAD1 = _SortAD1
+        dsForm.SortAD2 = _SortAD2
+        dsForm.SortAD3 = _SortAD3
+        dsForm.SpecialRowSelection = _SpecialRowSelection
+        dsForm.RowSelectionStartPosition = _RowSelectionStartPosition
+        dsForm.RowSelectionNumberOfRows = _RowSelectionNumberOfRows
+        dsForm.SpecialColumnSelection = _SpecialColumnSelection
+        dsForm.ColumnSelection = _ColumnSelection
+        dsForm.ColumnsRightToLeft = _ColumnsRightToLeft
+        dsForm.RandomizeRows = _RandomizeRows
+        dsForm.Filter = _FilterData
+        dsForm.FilterText = _FilterString
 
         Try
             Me.Cursor = Cursors.WaitCursor
-            ' Sort, row, column and filter values are passed to the options form only when a
-            ' preview of the selected table exists. With no selection, ToString on Nothing throws
-            ' and is caught here, so the form opens without them.
+            ' The sort is restored against the preview of the selected table when one exists. With
+            ' no selection, ToString on Nothing throws and is caught here, so the form opens with
+            ' the values set above.
             If dspreview IsNot Nothing AndAlso dspreview.Tables.Contains(ListBoxTables.SelectedItem.ToString) Then
                 dsForm.DataTable = dspreview.Tables(ListBoxTables.SelectedItem.ToString)
                 ' Only a column name the combo box already lists is selected, so a saved column
@@ -376,15 +391,6 @@ Public Class oDataTable
                         dsForm.ComboBoxSortAD3.SelectedItem = 0
                     End If
                 End If
-                dsForm.SpecialRowSelection = _SpecialRowSelection
-                dsForm.RowSelectionStartPosition = _RowSelectionStartPosition
-                dsForm.RowSelectionNumberOfRows = _RowSelectionNumberOfRows
-                dsForm.SpecialColumnSelection = _SpecialColumnSelection
-                dsForm.ColumnSelection = _ColumnSelection
-                dsForm.ColumnsRightToLeft = _ColumnsRightToLeft
-                dsForm.RandomizeRows = _RandomizeRows
-                dsForm.Filter = _FilterData
-                dsForm.FilterText = _FilterString
             End If
 
         Catch ex As Exception
