@@ -883,6 +883,7 @@ Public Class GoogleSheets
                 If _Randomize AndAlso _Data IsNot previousData Then RandomizeRows()
             End SyncLock
         Catch ex As Exception
+            LogMessageToFile("Timed refresh failed: " & ex.Message)
             Throw New Exception(ex.Message)
         Finally
             If _tmrRefresh IsNot Nothing Then
