@@ -881,6 +881,7 @@ Public Class Twitter
                 If _Randomize AndAlso _Data IsNot previousData Then RandomizeRows()
             End SyncLock
         Catch ex As Exception
+            LogMessageToFile("Timed refresh failed: " & ex.Message)
             Throw New Exception(ex.Message)
         Finally
             If Not _tmrRefresh Is Nothing Then
