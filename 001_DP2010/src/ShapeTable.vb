@@ -409,6 +409,7 @@ Public Class ShapeTable
                 width = newWidth
             End If
         Next
+        g.Dispose()
         senderComboBox.DropDownWidth = width
     End Sub
 
