@@ -388,6 +388,7 @@ Public Class ShapeMeter
                 width = newWidth
             End If
         Next
+        g.Dispose()
         senderComboBox.DropDownWidth = width
     End Sub
 
@@ -466,6 +467,7 @@ Public Class ShapeMeter
                 width = newWidth
             End If
         Next
+        g.Dispose()
         senderComboBox.DropDownWidth = width
     End Sub
 
