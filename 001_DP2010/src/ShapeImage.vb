@@ -210,6 +210,7 @@ Public Class ShapeImage
                 width = newWidth
             End If
         Next
+        g.Dispose()
         senderComboBox.DropDownWidth = width
     End Sub
 
@@ -280,6 +281,7 @@ Public Class ShapeImage
                 width = newWidth
             End If
         Next
+        g.Dispose()
         senderComboBox.DropDownWidth = width
     End Sub
 
