@@ -197,6 +197,7 @@ Public Class SlideProperties
             End If
 
         Next
+        g.Dispose()
         'Set the width of the drop down list to the maximum x-coordinate, i.e., the length of the longest string.
         control.DropDownWidth = maxWidth
 
@@ -229,6 +230,7 @@ Public Class SlideProperties
             End If
 
         Next
+        g.Dispose()
         'Set the width of the drop down list to the maximum x-coordinate, i.e., the length of the longest string.
         control.DropDownWidth = maxWidth
 
