@@ -447,6 +447,7 @@ Public Class SlideScrolling
                 width = newWidth
             End If
         Next
+        g.Dispose()
         senderComboBox.DropDownWidth = width
     End Sub
 
