@@ -256,6 +256,7 @@ Public Class ShapeChart
                 width = newWidth
             End If
         Next
+        g.Dispose()
         senderComboBox.DropDownWidth = width
     End Sub
 
