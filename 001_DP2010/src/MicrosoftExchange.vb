@@ -188,11 +188,11 @@ Public Class MicrosoftExchange
             ' Adds provider logging at verbosity 3 to "Microsoft Exchange.log" in the shared log
             ' folder, so a failed test leaves a trace.
             strConnection = strConnection & ";Verbosity=" & 3 & ";Logfile=" & strLogFile
-            Dim cn As New System.Data.CData.Exchange.ExchangeConnection(strConnection)
+            Using cn As New System.Data.CData.Exchange.ExchangeConnection(strConnection)
             cn.RuntimeLicense = "YOUR_CDATA_RUNTIME_LICENSE"
             cn.Open()
             cn.TestConnection()
-            cn.Close()
+            End Using
             System.Windows.Forms.Cursor.Current = Cursors.Default
             Me.UseWaitCursor = False
             Return True
