@@ -76,9 +76,9 @@ Partial Public Class DataPointWeather
                     ' and _forc never changes this value.
                     Select Case _forc
                         Case "F"
-                            Return _dailyweather(0)("sunHour").InnerText
+                            Return Double.Parse(_dailyweather(0)("sunHour").InnerText, System.Globalization.CultureInfo.InvariantCulture)
                         Case Else
-                            Return _dailyweather(0)("sunHour").InnerText
+                            Return Double.Parse(_dailyweather(0)("sunHour").InnerText, System.Globalization.CultureInfo.InvariantCulture)
                     End Select
                 Catch ex As Exception
                     LogMessageToFile("Property error D0SunHour: " & ex.Message)
@@ -247,9 +247,9 @@ Partial Public Class DataPointWeather
                 Try
                     Select Case _forc
                         Case "F"
-                            Return _dailyweather(1)("sunHour").InnerText
+                            Return Double.Parse(_dailyweather(1)("sunHour").InnerText, System.Globalization.CultureInfo.InvariantCulture)
                         Case Else
-                            Return _dailyweather(1)("sunHour").InnerText
+                            Return Double.Parse(_dailyweather(1)("sunHour").InnerText, System.Globalization.CultureInfo.InvariantCulture)
                     End Select
                 Catch ex As Exception
                     LogMessageToFile("Property error D1SunHour: " & ex.Message)
