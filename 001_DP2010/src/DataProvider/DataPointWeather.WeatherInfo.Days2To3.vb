@@ -110,9 +110,9 @@ Namespace DataProvider
                         ' result.
                         Select Case _forc
                             Case "F"
-                                Return _dailyweather(2)("sunHour").InnerText
+                                Return Double.Parse(_dailyweather(2)("sunHour").InnerText, System.Globalization.CultureInfo.InvariantCulture)
                             Case Else
-                                Return _dailyweather(2)("sunHour").InnerText
+                                Return Double.Parse(_dailyweather(2)("sunHour").InnerText, System.Globalization.CultureInfo.InvariantCulture)
                         End Select
                     Catch ex As Exception
                         LogMessageToFile("Property error D2SunHour: " & ex.Message)
