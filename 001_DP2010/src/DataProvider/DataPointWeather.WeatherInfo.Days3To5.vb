@@ -25,13 +25,12 @@ Partial Public Class DataPointWeather
                     ' change this value.
                     Select Case _forc
                         Case "F"
-                            ' The element text is converted to Double at run time using the
-                            ' current culture; text that doesn't parse throws and lands in the
-                            ' Catch.
-                            Return _dailyweather(3)("sunHour").InnerText
+                            ' The element text is read with a decimal point whatever the
+                            ' culture; text that doesn't parse throws and lands in the Catch.
+                            Return Double.Parse(_dailyweather(3)("sunHour").InnerText, System.Globalization.CultureInfo.InvariantCulture)
 
                         Case Else
-                            Return _dailyweather(3)("sunHour").InnerText
+                            Return Double.Parse(_dailyweather(3)("sunHour").InnerText, System.Globalization.CultureInfo.InvariantCulture)
 
                     End Select
                 Catch ex As Exception
@@ -217,10 +216,10 @@ Partial Public Class DataPointWeather
                 Try
                     Select Case _forc
                         Case "F"
-                            Return _dailyweather(4)("sunHour").InnerText
+                            Return Double.Parse(_dailyweather(4)("sunHour").InnerText, System.Globalization.CultureInfo.InvariantCulture)
 
                         Case Else
-                            Return _dailyweather(4)("sunHour").InnerText
+                            Return Double.Parse(_dailyweather(4)("sunHour").InnerText, System.Globalization.CultureInfo.InvariantCulture)
 
                     End Select
                 Catch ex As Exception
