@@ -112,9 +112,9 @@ Partial Public Class DataPointWeather
                     ' temperature unit.
                     Select Case _forc
                         Case "F"
-                            Return _dailyweather(5)("sunHour").InnerText
+                            Return Double.Parse(_dailyweather(5)("sunHour").InnerText, System.Globalization.CultureInfo.InvariantCulture)
                         Case Else
-                            Return _dailyweather(5)("sunHour").InnerText
+                            Return Double.Parse(_dailyweather(5)("sunHour").InnerText, System.Globalization.CultureInfo.InvariantCulture)
                     End Select
                 Catch ex As Exception
                     LogMessageToFile("Property error D5SunHour: " & ex.Message) 'Added handling in case the information is not available. 01/02/2017
@@ -328,9 +328,9 @@ Partial Public Class DataPointWeather
                     ' temperature unit.
                     Select Case _forc
                         Case "F"
-                            Return _dailyweather(6)("sunHour").InnerText
+                            Return Double.Parse(_dailyweather(6)("sunHour").InnerText, System.Globalization.CultureInfo.InvariantCulture)
                         Case Else
-                            Return _dailyweather(6)("sunHour").InnerText
+                            Return Double.Parse(_dailyweather(6)("sunHour").InnerText, System.Globalization.CultureInfo.InvariantCulture)
                     End Select
                 Catch ex As Exception
                     LogMessageToFile("Property error D6SunHour: " & ex.Message) 'Added handling in case the information is not available. 02/23/2017
