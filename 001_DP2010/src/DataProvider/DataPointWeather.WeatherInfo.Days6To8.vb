@@ -164,9 +164,9 @@ Namespace DataProvider
                 Get
                     Try
                         If _forc = "F" Then
-                            Return _dailyweather.Item(7).Item("sunHour").InnerText
+                            Return Double.Parse(_dailyweather.Item(7).Item("sunHour").InnerText, System.Globalization.CultureInfo.InvariantCulture)
                         Else
-                            Return _dailyweather.Item(7).Item("sunHour").InnerText
+                            Return Double.Parse(_dailyweather.Item(7).Item("sunHour").InnerText, System.Globalization.CultureInfo.InvariantCulture)
                         End If
                     Catch ex As Exception
                         LogMessageToFile("Property error D7SunHour: " & ex.Message)
