@@ -82,9 +82,9 @@ Partial Public Class DataPointWeather
                     ' Both branches read sunHour, so the unit setting has no effect on this value.
                     Select Case Me._forc
                         Case "F"
-                            value = CType(Me._dailyweather(8)("sunHour").InnerText, Double)
+                            value = Double.Parse(Me._dailyweather(8)("sunHour").InnerText, System.Globalization.CultureInfo.InvariantCulture)
                         Case Else
-                            value = CType(Me._dailyweather(8)("sunHour").InnerText, Double)
+                            value = Double.Parse(Me._dailyweather(8)("sunHour").InnerText, System.Globalization.CultureInfo.InvariantCulture)
                     End Select
                 Catch ex As Exception
                     modFunctions.LogMessageToFile("Property error D8SunHour: " & ex.Message)
@@ -283,9 +283,9 @@ Partial Public Class DataPointWeather
                 Try
                     Select Case Me._forc
                         Case "F"
-                            value = CType(Me._dailyweather(9)("sunHour").InnerText, Double)
+                            value = Double.Parse(Me._dailyweather(9)("sunHour").InnerText, System.Globalization.CultureInfo.InvariantCulture)
                         Case Else
-                            value = CType(Me._dailyweather(9)("sunHour").InnerText, Double)
+                            value = Double.Parse(Me._dailyweather(9)("sunHour").InnerText, System.Globalization.CultureInfo.InvariantCulture)
                     End Select
                 Catch ex As Exception
                     modFunctions.LogMessageToFile("Property error D9SunHour: " & ex.Message)
