@@ -374,21 +374,21 @@ Public Class oDataTable
                     If _SortAD1 = "D" Then
                         dsForm.ComboBoxSortAD1.SelectedIndex = 1
                     Else
-                        dsForm.ComboBoxSortAD1.SelectedItem = 0
+                        dsForm.ComboBoxSortAD1.SelectedIndex = 0
                     End If
                 End If
                 If _SortAD2 IsNot Nothing Then
                     If _SortAD2 = "D" Then
                         dsForm.ComboBoxSortAD2.SelectedIndex = 1
                     Else
-                        dsForm.ComboBoxSortAD2.SelectedItem = 0
+                        dsForm.ComboBoxSortAD2.SelectedIndex = 0
                     End If
                 End If
                 If _SortAD3 IsNot Nothing Then
                     If _SortAD3 = "D" Then
                         dsForm.ComboBoxSortAD3.SelectedIndex = 1
                     Else
-                        dsForm.ComboBoxSortAD3.SelectedItem = 0
+                        dsForm.ComboBoxSortAD3.SelectedIndex = 0
                     End If
                 End If
             End If
