@@ -402,21 +402,21 @@ Partial Public Class Twitter
                 If _SortAD1 = "D" Then
                     ca.ComboBoxSortAD1.SelectedIndex = 1
                 Else
-                    ca.ComboBoxSortAD1.SelectedItem = 0
+                    ca.ComboBoxSortAD1.SelectedIndex = 0
                 End If
             End If
             If _SortAD2 IsNot Nothing Then
                 If _SortAD2 = "D" Then
                     ca.ComboBoxSortAD2.SelectedIndex = 1
                 Else
-                    ca.ComboBoxSortAD2.SelectedItem = 0
+                    ca.ComboBoxSortAD2.SelectedIndex = 0
                 End If
             End If
             If _SortAD3 IsNot Nothing Then
                 If _SortAD3 = "D" Then
                     ca.ComboBoxSortAD3.SelectedIndex = 1
                 Else
-                    ca.ComboBoxSortAD3.SelectedItem = 0
+                    ca.ComboBoxSortAD3.SelectedIndex = 0
                 End If
             End If
      
