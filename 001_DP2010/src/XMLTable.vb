@@ -360,21 +360,21 @@ Public Class XMLTable
                     If _SortAD1 = "D" Then
                         d.ComboBoxSortAD1.SelectedIndex = 1
                     Else
-                        d.ComboBoxSortAD1.SelectedItem = 0
+                        d.ComboBoxSortAD1.SelectedIndex = 0
                     End If
                 End If
                 If Not _SortAD2 Is Nothing Then
                     If _SortAD2 = "D" Then
                         d.ComboBoxSortAD2.SelectedIndex = 1
                     Else
-                        d.ComboBoxSortAD2.SelectedItem = 0
+                        d.ComboBoxSortAD2.SelectedIndex = 0
                     End If
                 End If
                 If Not _SortAD3 Is Nothing Then
                     If _SortAD3 = "D" Then
                         d.ComboBoxSortAD3.SelectedIndex = 1
                     Else
-                        d.ComboBoxSortAD3.SelectedItem = 0
+                        d.ComboBoxSortAD3.SelectedIndex = 0
                     End If
                 End If
             End If
