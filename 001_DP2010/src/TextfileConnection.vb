@@ -467,7 +467,7 @@ Public Class TextfileConnection
                     If _SortAD1 = "D" Then
                         .ComboBoxSortAD1.SelectedIndex = 1
                     Else
-                        .ComboBoxSortAD1.SelectedItem = 0
+                        .ComboBoxSortAD1.SelectedIndex = 0
                     End If
                 End If
 
@@ -475,7 +475,7 @@ Public Class TextfileConnection
                     If _SortAD2 = "D" Then
                         .ComboBoxSortAD2.SelectedIndex = 1
                     Else
-                        .ComboBoxSortAD2.SelectedItem = 0
+                        .ComboBoxSortAD2.SelectedIndex = 0
                     End If
                 End If
 
@@ -483,7 +483,7 @@ Public Class TextfileConnection
                     If _SortAD3 = "D" Then
                         .ComboBoxSortAD3.SelectedIndex = 1
                     Else
-                        .ComboBoxSortAD3.SelectedItem = 0
+                        .ComboBoxSortAD3.SelectedIndex = 0
                     End If
                 End If
             End With
