@@ -742,7 +742,7 @@ Public Class DynamicLikes
         End If
 
         ' This also runs when there is no data at all, so GetData fetches on first use even when
-        ' Refresh decided no refresh was due.
+        ' no refresh was flagged.
         If _Data Is Nothing Or _NeedsRefresh = True Then
             OpenData()
         End If
@@ -751,7 +751,6 @@ Public Class DynamicLikes
     Public Sub Refresh(ByVal Forced As Boolean)
         '
         ' Forced overrules all settings
-        _NeedsRefresh = False
 
         If Forced Then
             _NeedsRefresh = True
