@@ -753,10 +753,9 @@ Public Class DynamicNews
     End Function
 
     Public Sub Refresh(ByVal Forced As Boolean)
-        ' Clears the flags set by property setters. Unless forced, a fetch then happens only when
-        ' RefreshRate seconds have passed since the last successful refresh, compared in UTC, or
-        ' when nothing is loaded.
-        _NeedsRefresh = False
+        ' A flag set by a property setter is kept, so it still causes a fetch. Otherwise, unless
+        ' forced, a fetch happens only when RefreshRate seconds have passed since the last
+        ' successful refresh, compared in UTC, or when nothing is loaded.
         If Forced Then
             _NeedsRefresh = True
         Else
