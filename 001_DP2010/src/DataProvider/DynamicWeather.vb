@@ -273,8 +273,8 @@ Namespace DataProvider
             End Get
             Set(ByVal New_RefreshContinuously As Boolean)
                 _ContinuousRefresh = New_RefreshContinuously
-                ' Every setter from here on marks the data stale, so the next GetData reloads. An
-                ' unforced Refresh clears the flag first.
+                ' Every setter from here on marks the data stale, so the next GetData or Refresh
+                ' reloads.
                 _NeedsRefresh = True
             End Set
         End Property
@@ -752,9 +752,8 @@ Namespace DataProvider
         End Function
 
         Public Sub Refresh(ByVal Forced As Boolean)
-            ' Cleared first, so an unforced Refresh reloads only when the refresh rate has
-            ' elapsed, whatever a property setter flagged before.
-            _NeedsRefresh = False
+            ' Not cleared first, so a change a property setter flagged still reloads; otherwise an
+            ' unforced Refresh reloads only when the refresh rate has elapsed.
             If Forced = True Then
                 '
                 ' Don't check the settings, just do it.
