@@ -1474,9 +1474,8 @@ Public Class DynamicWeatherForecastIO
         GetData = _Data
     End Function
     Public Sub Refresh(ByVal Forced As Boolean)
-        ' The flag is cleared first, so staleness set by property setters is dropped unless this
-        ' call is forced or the interval has passed. GetData still fetches when no data is loaded.
-        _NeedsRefresh = False
+        ' The flag is not cleared, so staleness set by property setters still causes a fetch, as do
+        ' Forced and an elapsed interval. GetData also fetches when no data is loaded.
         If Forced = True Then
             _NeedsRefresh = True
         Else
