@@ -670,10 +670,9 @@ Public Class RSSFeed
     End Function
 
     Public Sub Refresh(Forced As Boolean)
-        ' Clearing the flag first means a pending change made through a property setter does not
-        ' by itself cause a fetch here; only Forced or an elapsed interval does. GetData still
-        ' fetches when no table is loaded.
-        _NeedsRefresh = False
+        ' The flag is not cleared first, so a pending change made through a property setter still
+        ' causes a fetch here, as do Forced and an elapsed interval. GetData also fetches when no
+        ' table is loaded.
 
         If Forced Then
             _NeedsRefresh = True
