@@ -859,9 +859,8 @@ Public Class oData
     Public Sub Refresh(ByVal Forced As Boolean)
         SyncLock _SyncRoot
 
-        ' The flag is cleared before being re-evaluated, so a pending reload requested by a
-        ' property setter is dropped unless Forced is set or the refresh interval has passed.
-        _NeedsRefresh = False
+        ' The flag is not cleared, so a pending reload requested by a property setter is kept;
+        ' Forced and an elapsed refresh interval also set it.
 
         If Forced Then
             _NeedsRefresh = True
