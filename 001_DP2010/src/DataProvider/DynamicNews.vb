@@ -335,6 +335,7 @@ Public Class DynamicNews
         Set(ByVal Value As Boolean)
             _AutoRefresh = Value
             If _AutoRefresh Then
+                If _tmrRefresh IsNot Nothing Then _tmrRefresh.Dispose()
                 _tmrRefresh = New System.Timers.Timer
                 ' RefreshRate is in seconds and Interval in milliseconds, so 60 gives 60000.
                 _tmrRefresh.Interval = _RefreshRate * 1000
