@@ -960,9 +960,8 @@ Public Class DynamicNews
                 Return Nothing
             Else
                 Try
-                    ' Any error here is ignored, and the feed is fetched with whatever proxy
-                    ' values were set before it. For example, a port that Integer.Parse rejects
-                    ' leaves User and Password unset.
+                    ' An error with the proxy values, such as a port that Integer.Parse rejects,
+                    ' ends the fetch, so the feed is not read without the configured proxy.
                     If _UseProxy Then
                         RaiseEvent LogDebug("Using proxy " & _ProxyServer & ":" & _ProxyPort)
                         X.Proxy.Server = _ProxyServer
@@ -971,6 +970,7 @@ Public Class DynamicNews
                         X.Proxy.Password = _ProxyPassword
                     End If
                 Catch
+                    If _UseProxy Then Throw
                 End Try
                 X.Config("UserAgent=" & My.Application.Info.ProductName)
                 X.GetFeed(RSSFeed)
@@ -1124,6 +1124,7 @@ Public Class DynamicNews
                     X.Firewall.AutoDetect = True
                 End If
             Catch
+                If _UseProxy Then Throw
             End Try
             X.Config("UserAgent=" & My.Application.Info.ProductName)
             X.GetFeed(url)
@@ -1328,7 +1329,7 @@ Public Class DynamicNews
                     Dim wrmovie As System.Net.HttpWebRequest
                     wrmovie = System.Net.WebRequest.Create(url)
                     Try
-                        ' A proxy error is logged and the download goes ahead without the proxy.
+                        ' A proxy error is logged and ends the download, so the URL is returned.
                         If _UseProxy Then
                             Dim wp As System.Net.WebProxy
                             wp = New System.Net.WebProxy(Me.ProxyServer, Integer.Parse(_ProxyPort))
@@ -1337,6 +1338,7 @@ Public Class DynamicNews
                         End If
                     Catch ex As Exception
                         LogMessageToFile("Proxy settings error: " & ex.Message)
+                        Throw
                     End Try
 
 
