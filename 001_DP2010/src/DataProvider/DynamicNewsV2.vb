@@ -1332,14 +1332,15 @@ Public Class DynamicNewsV2
                             If _UseProxy Then
                                 ' This uses an HTTP WebProxy with the same server and port, unlike
                                 ' the SOCKS5 setting used for the feed itself. If the port does
-                                ' not parse, the error is logged and the request goes out without
-                                ' a proxy.
+                                ' not parse, the error is logged and ends the download, so the
+                                ' URL is returned.
                                 Dim proxy__1 As New WebProxy(Me.ProxyServer, Integer.Parse(_ProxyPort))
                                 proxy__1.Credentials = New NetworkCredential(_ProxyUsername, Me.ProxyPassword)
                                 oHttpWRq.Proxy = proxy__1
                             End If
                         Catch ex2 As Exception
                             LogMessageToFile("Proxy settings error: " & ex2.Message)
+                            Throw
                         End Try
                         ' GetResponse throws on error statuses, so the outer Catch returns the
                         ' original URL. A non-error status other than OK falls through and returns
