@@ -1686,9 +1686,9 @@ Public Class DynamicWeatherForecastIO
                 wClient.Proxy.Credentials = CredentialCache.DefaultCredentials
             Else
                 LogMessageToFile("Using specific proxy settings ")
-                ' CInt throws on an empty or non-numeric port. That error, like any other proxy
-                ' failure here, is only logged, and the request then goes out with whatever proxy
-                ' was set before the failure.
+                ' CInt throws on an empty or non-numeric port. That error, like any other failure
+                ' with the specific proxy, is logged and ends the request, so it never goes out
+                ' without the configured proxy.
                 wClient.Proxy = New WebProxy(ProxyServer, CInt(ProxyPort))
                 wClient.Proxy.Credentials = New NetworkCredential(ProxyUsername, ProxyPassword)
                 Dim nc As New NetworkCredential(ProxyUsername, ProxyPassword)
@@ -1696,6 +1696,7 @@ Public Class DynamicWeatherForecastIO
             End If
         Catch ex As Exception
             LogMessageToFile("Proxy error: " & ex.Message)
+            If UseProxy Then Throw
         End Try
         LogMessageToFile("Proxy settings done")
 
