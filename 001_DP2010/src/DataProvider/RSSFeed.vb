@@ -827,9 +827,8 @@ Public Class RSSFeed
 
             If RSSFeed <> "" Then
                 Try
-                    ' A port that is not an integer makes Integer.Parse throw. The empty Catch
-                    ' then skips the user and password lines, and the feed is fetched without
-                    ' them.
+                    ' A port that is not an integer makes Integer.Parse throw. The Catch passes
+                    ' that on, so the feed is not fetched without the configured proxy.
                     If _UseProxy Then
                         RaiseEvent LogDebug("Using proxy " & _ProxyServer & ":" & _ProxyPort)
                         RSS.Proxy.Server = _ProxyServer
@@ -838,7 +837,7 @@ Public Class RSSFeed
                         RSS.Proxy.Password = _ProxyPassword
                     End If
                 Catch
-
+                    If _UseProxy Then Throw
                 End Try
 
                 ' Optionally set the UserAgent property to the name of the application.
@@ -1003,7 +1002,7 @@ Public Class RSSFeed
                         ATOM.Proxy.Password = _ProxyPassword
                     End If
                 Catch
-
+                    If _UseProxy Then Throw
                 End Try
 
                 ' Optionally set the UserAgent property to the name of the application.
