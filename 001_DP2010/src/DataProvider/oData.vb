@@ -764,7 +764,7 @@ Public Class oData
                 Else
                     LogMessageToFile("Using specific proxy settings ")
                     ' CInt throws on an empty or non-numeric port before Proxy is assigned. The
-                    ' empty Catch below then lets the download run with the WebClient's own proxy.
+                    ' Catch below passes that on, so the download does not run without the proxy.
                     Wc.Proxy = New WebProxy(ProxyServer, CInt(ProxyPort))
                     Wc.Proxy.Credentials = New NetworkCredential(ProxyUsername, ProxyPassword)
                     Dim credential As NetworkCredential
@@ -772,7 +772,7 @@ Public Class oData
                     Wc.Proxy.Credentials = credential
                 End If
 
-            Catch : End Try
+            Catch When Not UseProxy : End Try
             ' The whole response at _URI is read into a DataSet. Each distinct table name that
             ' ReadXml produces is listed once, in the order it appears.
             TempF = New MemoryStream(Wc.DownloadData(_URI))
@@ -1015,14 +1015,14 @@ Public Class oData
                     Try
                         If _UseProxy = True Then
                             xPort.Proxy.Server = _ProxyServer
-                            ' Integer.Parse throws on an empty or non-numeric port. The empty
-                            ' Catch then ignores it, which leaves Proxy.Server set but not the
-                            ' port, user or password.
+                            ' Integer.Parse throws on an empty or non-numeric port. The Catch
+                            ' passes that on, so no request is made without the configured proxy.
                             xPort.Proxy.Port = Integer.Parse(_ProxyPort)
                             xPort.Proxy.User = _ProxyUsername
                             xPort.Proxy.Password = _ProxyPassword
                         End If
                     Catch
+                        If _UseProxy Then Throw
                     End Try
 
                     ' Check the schema to see if we have the right case
