@@ -190,14 +190,13 @@ Public Class XMLTable
                             http.Proxy.Credentials = CredentialCache.DefaultCredentials
                         Else
                             ' If the proxy setup throws, for example because the port text is not
-                            ' an integer, the catch below swallows it and the download runs with
-                            ' whatever proxy the client holds at that point.
+                            ' an integer, the catch below passes it on and nothing is downloaded.
                             http.Proxy = New WebProxy(_ProxyServer, CInt(_ProxyPort))
                             http.Proxy.Credentials = New NetworkCredential(_ProxyUsername, _ProxyPassword)
                             Dim auth As New NetworkCredential(_ProxyUsername, _ProxyPassword)
                             http.Proxy.Credentials = auth
                         End If
-                    Catch ex As Exception
+                    Catch ex As Exception When Not _UseProxy
                         ' Use IE settings
                     End Try
                     Dim myurl As String = ReplaceSystemFolders(value, Globals.DataPoint.Application.ActivePresentation.FullName)
