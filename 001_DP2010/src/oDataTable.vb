@@ -201,14 +201,14 @@ Public Class oDataTable
             Try
                 If _UseProxy Then
                     OD.Proxy.Server = _ProxyServer
-                    ' A port that does not parse as an integer throws here. The server stays
-                    ' assigned, but the proxy user and password are skipped.
+                    ' A port that does not parse as an integer throws here, and the Catch passes
+                    ' that on, so no request is made without the configured proxy.
                     OD.Proxy.Port = Integer.Parse(_ProxyPort)
                     OD.Proxy.User = _ProxyUsername
                     OD.Proxy.Password = _ProxyPassword
                 End If
             Catch
-
+                If _UseProxy Then Throw
             End Try
             OD.GetSchema()
             For i As Integer = 0 To OD.SchemaEntityCount - 1
