@@ -1347,6 +1347,7 @@ Public Class DynamicNewsV2
                         ' "". Callers can therefore get a local path, the original URL or an empty
                         ' string.
                         Dim oHttpWResp As HttpWebResponse = CType(oHttpWRq.GetResponse(), HttpWebResponse)
+                        Using oHttpWResp
 
                         If oHttpWRq.HaveResponse Then
                             If oHttpWResp.StatusCode = HttpStatusCode.OK Then
@@ -1354,6 +1355,7 @@ Public Class DynamicNewsV2
                                 ' byte. Data that System.Drawing cannot decode ends in the outer
                                 ' Catch, and the original URL is returned.
                                 img = System.Drawing.Image.FromStream(oHttpWResp.GetResponseStream())
+                                Using img
                                 If System.IO.File.Exists(localfilename) Then
                                     Try
                                         LogMessageToFile("Temp file exists. Deleting " & localfilename)
@@ -1363,6 +1365,7 @@ Public Class DynamicNewsV2
                                     End Try
                                 End If
                                 img.Save(localfilename)
+                                End Using
                                 img = Nothing
 
                                 oHttpWResp = Nothing
@@ -1374,6 +1377,7 @@ Public Class DynamicNewsV2
 
                         oHttpWResp = Nothing
                         oHttpWRq = Nothing
+                        End Using
                     End If
 
                 End If
