@@ -407,6 +407,7 @@ Public Class RSSFeed
 			_FilterData = ConnectionOptions.Filter
 			_FilterString = ConnectionOptions.FilterText
 		End If
+		ConnectionOptions.Dispose()
 	End Sub
 
 	#Region "Control Interfaces"
