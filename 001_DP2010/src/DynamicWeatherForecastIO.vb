@@ -731,6 +731,7 @@ Public Class DynamicWeatherForecastIO
             _FilterData = _form.Filter
             _FilterString = _form.FilterText
         End If
+        _form.Dispose()
     End Sub
 
     Private Sub LinkLabelForecastio_Click(sender As Object, e As EventArgs) Handles LinkLabelForecastio.Click
