@@ -457,6 +457,7 @@ Partial Public Class Twitter
             _FilterData = ca.Filter
             _FilterString = ca.FilterText
         End If
+        ca.Dispose()
     End Sub
 
     ''' <summary>
