@@ -409,5 +409,6 @@ Public Class XMLTable
             _FilterData = d.Filter
             _FilterString = d.FilterText
         End If
+        d.Dispose()
     End Sub
 End Class
