@@ -520,5 +520,6 @@ Public Class TextfileConnection
             _FilterData = _ConnectionOptions.Filter
             _FilterString = _ConnectionOptions.FilterText
         End If
+        _ConnectionOptions.Dispose()
     End Sub
 End Class
