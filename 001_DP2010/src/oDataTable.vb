@@ -428,6 +428,7 @@ Public Class oDataTable
             _FilterData = dsForm.Filter
             _FilterString = dsForm.FilterText
         End If
+        dsForm.Dispose()
     End Sub
 
 End Class
