@@ -502,6 +502,7 @@ Public Class MicrosoftYammerList
             _FilterData = adv.Filter
             _FilterString = adv.FilterText
         End If
+        adv.Dispose()
     End Sub
 
     ' the advanced options
