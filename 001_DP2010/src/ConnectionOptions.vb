@@ -348,7 +348,7 @@ Public Class ConnectionOptions
     ''' writes them back into it on OK. Columns fill the sort lists. Returns whether OK was chosen.
     ''' </summary>
     Public Shared Function EditProviderOptions(ByVal Provider As Object, ByVal Columns As List(Of String)) As Boolean
-        Dim d As New ConnectionOptions
+        Using d As New ConnectionOptions
         d.Columns = Columns
         d.ServerSideFirstRows = Provider.ServerSideFirstRows
         d.AddRowNumbers = Provider.AddRowNumbers
@@ -398,6 +398,7 @@ Public Class ConnectionOptions
         Provider.FilterData = d.Filter
         Provider.FilterString = d.FilterText
         Return True
+        End Using
     End Function
 
 #Region " EventHandlers "
