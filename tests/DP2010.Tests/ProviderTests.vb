@@ -309,4 +309,37 @@ Public Class ProviderTests
         Assert.Equal(#1/5/2026#, DP2010.DataProvider.MicrosoftExchange.NthOf(#1/20/2026#, 1, DayOfWeek.Monday))
     End Sub
 
+    ' The weather service's reply read into the weather table: 1013 mb now, 1000 mb today and
+    ' 8.7 sun hours on each of the eleven days.
+    Private Shared Function WeatherRow(ImperialOrMetric As String) As DataRow
+        Dim Hour As String = "<hourly><tempC>5</tempC><tempF>41</tempF><FeelsLikeC>3</FeelsLikeC><FeelsLikeF>37</FeelsLikeF><windspeedKmph>10</windspeedKmph>" &
+            "<windspeedMiles>6</windspeedMiles><winddirDegree>180</winddirDegree><winddir16Point>S</winddir16Point><weatherCode>113</weatherCode>" &
+            "<weatherDesc>Sunny</weatherDesc><precipMM>0</precipMM><humidity>80</humidity><visibility>10</visibility><pressure>1000</pressure><uvIndex>1</uvIndex></hourly>"
+        Dim Day As String = "<weather><date>2026-12-14</date><astronomy><sunrise>08:30</sunrise><sunset>16:30</sunset><moonrise>10:00</moonrise><moonset>18:00</moonset></astronomy>" &
+            "<maxtempC>7</maxtempC><maxtempF>45</maxtempF><mintempC>1</mintempC><mintempF>34</mintempF><sunHour>8.7</sunHour><uvIndex>1</uvIndex>" & Hour & "</weather>"
+        Dim Reply As New Xml.XmlDocument
+        Reply.LoadXml("<data>" & Hour.Replace("hourly>", "current_condition>").Replace("tempC>", "temp_C>").Replace("tempF>", "temp_F>").Replace("1000", "1013") &
+                      String.Concat(Enumerable.Repeat(Day, 11)) & "</data>")
+        Return New DP2010.DataProvider.DataPointWeather.WeatherInfo(Reply, "C", ImperialOrMetric, "en", "").ToDataTable().Rows(0)
+    End Function
+
+    <Fact>
+    Public Sub WeatherPressureInImperialUnitsIsInInchesOfMercury()
+        Dim Row As DataRow = WeatherRow("I")
+        Assert.Equal(29.91, CDbl(Row("NowPressure")), 2)
+        Assert.Equal(29.53, CDbl(Row("TodayPressure")), 2)
+    End Sub
+
+    <Fact>
+    Public Sub WeatherSunHoursKeepTheirDecimalsInACultureWithADecimalComma()
+        Dim Culture As Globalization.CultureInfo = Thread.CurrentThread.CurrentCulture
+        Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("nl-NL")
+        Try
+            Dim Row As DataRow = WeatherRow("M")
+            Assert.Equal(Enumerable.Repeat(8.7, 11), Enumerable.Range(0, 11).Select(Function(d) CDbl(Row(If(d = 0, "TodaySunHours", "D" & d & "SunHours")))))
+        Finally
+            Thread.CurrentThread.CurrentCulture = Culture
+        End Try
+    End Sub
+
 End Class
