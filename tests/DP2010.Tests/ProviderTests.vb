@@ -324,6 +324,48 @@ Public Class ProviderTests
     End Function
 
     <Fact>
+    Public Sub AFeedThatCannotBeReadIsAnError()
+        Using Server As New LocalServer(New Dictionary(Of String, String))
+            Assert.ThrowsAny(Of Exception)(Function() ReadFeed(Server.BaseURL & "missing"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AFeedIsNotFetchedAgainInAQuietWindowPastMidnight()
+        Dim Pages As New Dictionary(Of String, String) From {{"/rss", RssFeed}}
+        Using Server As New LocalServer(Pages)
+            Dim Feed As New DP2010.DataProvider.RSSFeed(NewPresentation(), False, Nothing, "")
+            Feed.URL = Server.BaseURL & "rss"
+            Assert.Equal(2, Feed.GetData().Rows.Count)
+
+            ' The window begins two minutes from now and runs past midnight to a minute from now.
+            Dim Minute As Integer = Now.Hour * 60 + Now.Minute
+            Feed.DoNotRefreshBetween = True
+            Feed.DoNotRefreshBetweenBegin = (Minute + 2) Mod 1440
+            Feed.DoNotRefreshBetweenEnd = (Minute + 1) Mod 1440
+            Pages("/rss") = RssFeed.Replace("<item><title>Second item", "<item><title>Third item</title></item><item><title>Second item")
+            Feed.Refresh(True)
+
+            Assert.Equal(2, Feed.GetData().Rows.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AFeedWhoseAddressChangedIsReadOnTheNextRefresh()
+        Dim Pages As New Dictionary(Of String, String) From {{"/rss", RssFeed}, {"/other", RssFeed.Replace("First item", "Other item")}}
+        Using Server As New LocalServer(Pages)
+            Dim Feed As New DP2010.DataProvider.RSSFeed(NewPresentation(), False, Nothing, "")
+            Feed.URL = Server.BaseURL & "rss"
+            Feed.GetData()
+
+            Feed.URL = Server.BaseURL & "other"
+            Feed.Refresh(False)
+
+            Assert.Equal("Other item", Feed.GetData().Rows(0)("Title"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub WeatherPressureInImperialUnitsIsInInchesOfMercury()
         Dim Row As DataRow = WeatherRow("I")
         Assert.Equal(29.91, CDbl(Row("NowPressure")), 2)
