@@ -11,7 +11,9 @@ Namespace DataProvider
         'Get Data
         '++++++++++++++++++++++++++++++
 
+        Private ReadOnly _OpenDataLock As New Object
         Public Sub OpenData()
+            SyncLock _OpenDataLock
 
             RaiseEvent LogDebug("OpenData " & _WeatherLocation)
 
@@ -88,6 +90,7 @@ Bottom:
                 i += 1
             Loop While i <= 3
 
+            End SyncLock
         End Sub
 
         ''' <summary>
