@@ -768,7 +768,9 @@ Public Class DynamicLikes
         GetData()
 
     End Sub
+    Private ReadOnly _OpenDataLock As New Object
     Public Sub OpenData()
+        SyncLock _OpenDataLock
         RaiseEvent LogDebug("OpenData " & _FacebookURL)
 
         Dim ii As Integer = 1
@@ -855,6 +857,7 @@ Public Class DynamicLikes
             ii += 1
         End While
 
+        End SyncLock
     End Sub
     Private Function OpenDataWork(ByVal url As String, ByVal ID As String) As DataTable
         Try
