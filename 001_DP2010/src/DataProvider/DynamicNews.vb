@@ -786,7 +786,9 @@ Public Class DynamicNews
         End Try
     End Sub
 
+    Private ReadOnly _OpenDataLock As New Object
     Public Sub OpenData()
+        SyncLock _OpenDataLock
         RaiseEvent LogDebug("OpenData " & _RSSFeed)
         For Retry As Integer = 1 To ccRetries
             Try
@@ -838,6 +840,7 @@ Public Class DynamicNews
                 System.Threading.Thread.Sleep(25)
             End Try
         Next
+        End SyncLock
     End Sub
 
     Private Function OpenDataWork(ByVal URL As String) As DataTable
