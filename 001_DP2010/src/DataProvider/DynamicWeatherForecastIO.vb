@@ -1491,7 +1491,9 @@ Public Class DynamicWeatherForecastIO
         GetData()
     End Sub
 
+    Private ReadOnly _OpenDataLock As New Object
     Public Sub OpenData()
+        SyncLock _OpenDataLock
         RaiseEvent LogDebug("OpenData " & _Latitude.ToString & " " & _Longitude.ToString)
         Dim c As Integer
         For c = 1 To ccRetries
@@ -1563,6 +1565,7 @@ Public Class DynamicWeatherForecastIO
             End Try
             Exit For
         Next
+        End SyncLock
     End Sub
 
     Private Function OpenDataWork(apikey As String, latitude As Double, longitude As Double, IncludeDataCurrently As Boolean, IncludeDataHourly As Boolean, IncludeDataDaily As Boolean, Language As String, CorF As String) As DataTable
