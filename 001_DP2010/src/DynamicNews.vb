@@ -375,9 +375,12 @@ Public Class DynamicNews
             ' provider is built differently for the preview.
             Dim dnd = New DataProvider.DynamicNews(Globals.DataPoint.Application.ActivePresentation, True)
             dnd.RSSFeed = Me.RSSFeed
-            ' The preview fetch gets only the feed address. If it fails, the catch skips the sort
-            ' restore below, but the dialog still opens with the options set before the failure.
-            temptabledt = dnd.GetData()
+            ' The preview fetch gets only the feed address. If it fails, the dialog still opens
+            ' with the saved options and sort directions, and no columns from the feed.
+            Try
+                temptabledt = dnd.GetData()
+            Catch
+            End Try
 
             advancedsettings.DataTable = temptabledt
             ' Sort columns are restored only after DataTable is assigned, and only if the combo
