@@ -423,7 +423,10 @@ Partial Public Class DynamicNewsV2
                 ' choices, so the wait cursor stays up until the request returns.
                 Dim dp As New DataProvider.DynamicNewsV2()
                 dp.RSSFeed = RSSFeed
-                .DataTable = dp.GetData()
+                Try
+                    .DataTable = dp.GetData()
+                Catch
+                End Try
 
                 ' A saved sort column is reselected only if the current data still offers it.
                 ' Otherwise the combo keeps its own default.
