@@ -682,11 +682,8 @@ Public Class DynamicNewsV2
 
     Public Sub Refresh(Forced As Boolean)
         SyncLock _SyncRoot
-        ' This discards any flag set by the property setters. A non-forced call refetches only
-        ' when continuous refresh is on and RefreshRate seconds have passed since the last fetch.
-        ' For example, with a rate of 60 and a last fetch at 10:00:00 UTC, the refetch happens
-        ' after 10:01:00.
-        _NeedsRefresh = False
+        ' The flag is not cleared here, so a change flagged earlier by a property setter still
+        ' causes a reload even when the call is not forced and the interval has not passed.
         If Forced Then
             _NeedsRefresh = True
         ElseIf _ContinuousRefresh Then
