@@ -723,11 +723,9 @@ Public Class Excel
     End Function
 
     Public Sub Refresh(ByVal Forced As Boolean)
-        ' Clearing the flag first drops any pending flag from a property setter. After this, only
-        ' Forced or an overdue interval makes GetData reload, though it still loads when nothing
-        ' is in memory.
         SyncLock _SyncRoot
-        _NeedsRefresh = False
+        ' The flag is not cleared here, so a change flagged earlier by a property setter still
+        ' causes a reload even when the call is not forced and the interval has not passed.
 
         If Forced Then
             _NeedsRefresh = True
