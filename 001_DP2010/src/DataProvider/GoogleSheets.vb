@@ -692,9 +692,8 @@ Public Class GoogleSheets
 
     Public Sub Refresh(ByVal Forced As Boolean)
         SyncLock _SyncRoot
-        ' A refresh flagged by a property setter is dropped here unless Forced is True or
-        ' RefreshRate seconds have passed since the last refresh.
-        _NeedsRefresh = False
+        ' The flag is not cleared here, so a change flagged earlier by a property setter still
+        ' causes a reload even when the call is not forced and the interval has not passed.
         If Forced = True Then
             _NeedsRefresh = True
         Else
