@@ -905,9 +905,8 @@ Public Class JSONFile
 
   Public Sub Refresh(ByVal Forced As Boolean)
     SyncLock _SyncRoot
-    ' The flag is cleared first, so property changes made since the last load are dropped unless
-    ' Forced is set or the refresh rate has elapsed.
-    _NeedsRefresh = False
+    ' The flag is not cleared here, so a change flagged earlier by a property setter still
+    ' causes a reload even when the call is not forced and the interval has not passed.
     If Forced = True Then
       _NeedsRefresh = True
     ElseIf _ContinuousRefresh = True Then
