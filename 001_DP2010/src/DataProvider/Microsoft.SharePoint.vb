@@ -671,10 +671,8 @@ Public Class MicrosoftSharePoint
         End SyncLock
     End Function
     Public Sub Refresh(ByVal Forced As Boolean)
-        ' Any stale mark left by a property setter is dropped here; only Forced or an elapsed
-        ' RefreshRate leads to a reload. For example, with RefreshRate 60 and the last refresh at
-        ' 10:00:00 UTC, calls reload from 10:01:00 UTC on.
-        _NeedsRefresh = False
+        ' The flag is not cleared here, so a change flagged earlier by a property setter still
+        ' causes a reload even when the call is not forced and the interval has not passed.
         If Forced Then
             _NeedsRefresh = True
         ElseIf _ContinuousRefresh Then
