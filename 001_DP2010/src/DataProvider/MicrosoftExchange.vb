@@ -758,10 +758,9 @@ Public Class MicrosoftExchange
     End Function
 
     Public Sub Refresh(ByVal Forced As Boolean)
-        ' Any flag left by a property setter is cleared first. Without Forced, the flag comes back
-        ' only when RefreshContinuously is on and the interval has passed.
         SyncLock _SyncRoot
-        _NeedsRefresh = False
+        ' The flag is not cleared here, so a change flagged earlier by a property setter still
+        ' causes a reload even when the call is not forced and the interval has not passed.
         If Forced = True Then
             _NeedsRefresh = True
         Else
