@@ -936,8 +936,6 @@ Public Class MicrosoftOutlook
     ''''''''''''''''''''''''''''''''''''''''''''''''''
     Public Sub Refresh(Forced As Boolean)
 
-        ' Reset the need to refresh
-        _NeedsRefresh = False
 
         ' A forced call always reloads. Otherwise a reload happens only with continuous refresh on
         ' and more than RefreshRate seconds since the last completed load, both times in UTC.
