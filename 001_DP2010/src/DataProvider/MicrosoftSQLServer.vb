@@ -737,10 +737,9 @@ Public Class MicrosoftSQLServer
     End Function
 
     Public Sub Refresh(ByVal Forced As Boolean)
-        ' A non-forced call with continuous refresh off clears any pending change flagged by a
-        ' property setter. GetData still loads when no data exists yet.
         SyncLock _SyncRoot
-        _NeedsRefresh = False
+        ' The flag is not cleared here, so a change flagged earlier by a property setter still
+        ' causes a reload even when the call is not forced and the interval has not passed.
 
         ' Load data if none loaded yet
         If Forced Then
