@@ -1201,9 +1201,8 @@ Public Class MicrosoftYammer
 
     Public Sub Refresh(ByVal Forced As Boolean)
 
-        ' Any _NeedsRefresh set by a property setter is cleared here, so a settings change only
-        ' reloads on a forced refresh, when the interval has passed, or when no data is loaded.
-        _NeedsRefresh = False
+        ' The flag is not cleared here, so a change flagged earlier by a property setter still
+        ' causes a reload even when the call is not forced and the interval has not passed.
         If Forced = True Then
             _NeedsRefresh = True
         Else
