@@ -659,9 +659,8 @@ Public Class MySQL
     End Function
     Public Sub Refresh(Forced As Boolean)
         SyncLock _Lock
-        ' Any pending flag from a property setter is cleared first. An unforced call then reloads
-        ' only when the refresh interval has passed, or when GetData holds no data yet.
-        _NeedsRefresh = False
+        ' The flag is not cleared here, so a change flagged earlier by a property setter still
+        ' causes a reload even when the call is not forced and the interval has not passed.
         If Forced Then
             _NeedsRefresh = True
         Else
