@@ -707,12 +707,9 @@ Public Class ODBC
     End Function
 
     Public Sub Refresh(ByVal Forced As Boolean)
-        ' A pending flag from a property setter is cleared here. Without Forced, a requery happens
-        ' only with continuous refresh and after RefreshRate seconds have passed. For example,
-        ' with a rate of 60 and a last refresh at 10:00:00 UTC, a call at 10:00:30 loads nothing
-        ' new. GetData still queries if no data is loaded.
         SyncLock _SyncRoot
-        _NeedsRefresh = False
+        ' The flag is not cleared here, so a change flagged earlier by a property setter still
+        ' causes a reload even when the call is not forced and the interval has not passed.
         If Forced Then
             _NeedsRefresh = True
         Else
