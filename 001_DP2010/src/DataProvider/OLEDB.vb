@@ -734,11 +734,9 @@ Public Class OLEDB
         End SyncLock
     End Function
     Public Sub Refresh(Forced As Boolean)
-        ' The flag is cleared first, so changes made through property setters do not force a load
-        ' here. A non-forced call reloads only when continuous refresh is on and RefreshRate
-        ' seconds have passed since the last load.
         SyncLock _SyncRoot
-        _NeedsRefresh = False
+        ' The flag is not cleared here, so a change flagged earlier by a property setter still
+        ' causes a reload even when the call is not forced and the interval has not passed.
         If Forced = True Then
             _NeedsRefresh = True
         Else
