@@ -719,9 +719,8 @@ Public Class OPCDatabase
 	End Function
 
 	Public Sub Refresh(ByVal Forced As Boolean)
-		' Any pending flag from property setters is discarded here; a non-forced call reloads only
-		' when the interval has passed.
-		_NeedsRefresh = False
+		' The flag is not cleared here, so a change flagged earlier by a property setter still
+		' causes a reload even when the call is not forced and the interval has not passed.
 		If Forced = True Then
 			_NeedsRefresh = True
 		Else
