@@ -708,7 +708,6 @@ Namespace DataProvider
             ' If we receive a request to refresh with Forced then retrieve new data
             ' even though the Refreshrate or queryname have not been changed.
             SyncLock _DataLock
-            _NeedsRefresh = False
 
             If Forced = True Then
                 _NeedsRefresh = True
