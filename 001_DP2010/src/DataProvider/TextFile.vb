@@ -692,7 +692,6 @@ Public Class TextFile
 
     Public Sub Refresh(ByVal Forced As Boolean)
         SyncLock _SyncRoot
-        _NeedsRefresh = False
 
         ' A forced refresh bypasses the ContinuousRefresh setting. Otherwise, with continuous
         ' refresh off, GetData reads only when nothing is loaded.
