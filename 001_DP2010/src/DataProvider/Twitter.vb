@@ -648,7 +648,6 @@ Public Class Twitter
 
     Public Sub Refresh(Forced As Boolean)
         SyncLock _SyncRoot
-        _NeedsRefresh = False
 
         If Forced Then
             _NeedsRefresh = True
