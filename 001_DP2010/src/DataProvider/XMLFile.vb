@@ -734,10 +734,9 @@ Public Class XMLFile
   End Function
 
   Public Sub Refresh(ByVal Forced As Boolean)
-    ' The flag is cleared first, so property changes made since the last load are dropped unless
-    ' Forced is set or the refresh rate has elapsed.
     SyncLock _RefreshLock
-    _NeedsRefresh = False
+    ' The flag is not cleared here, so a change flagged earlier by a property setter still
+    ' causes a reload even when the call is not forced and the interval has not passed.
     If Forced = True Then
       _NeedsRefresh = True
     ElseIf _ContinuousRefresh = True Then
