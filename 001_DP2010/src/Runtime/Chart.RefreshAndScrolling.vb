@@ -190,7 +190,7 @@ Namespace Runtime
         ''' Setting false stops scrolling and resets the position and the wait counter. Setting true
         ''' turns scrolling on only when this chart's connection on the slide has scrolling enabled.
         ''' ScrollTime is in seconds and becomes milliseconds here, e.g. 5 gives 5000. A matching
-        ''' connection leaves without refreshing; Apply runs here only when no connection matches.
+        ''' connection leaves the loop, and Apply then runs in either case.
         ''' </summary>
         Public WriteOnly Property Alive() As Boolean
             Set(ByVal value As Boolean)
@@ -214,7 +214,7 @@ Namespace Runtime
                                     If Not _tmr Is Nothing Then _tmr.Interval = _ScrollTime
                                 End If
 
-                                Exit Property
+                                Exit For
                             End If
                         Next
                         SyncLock _Shape
