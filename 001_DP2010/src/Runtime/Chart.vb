@@ -164,6 +164,7 @@ Partial Public Class Chart
         End Get
         Set(ByVal value As Boolean)
             If value = True Then
+                If _tmr IsNot Nothing Then _tmr.Dispose()
                 _tmr = New Timers.Timer(AutoRefreshRate)
                 ' The timer fires only once. After it elapses Enabled turns false, so AutoRefresh
                 ' reads False until it is set again.
