@@ -388,6 +388,7 @@ Public Class GoogleCalendar
             _FilterData = ConnectionOptions.Filter
             _FilterString = ConnectionOptions.FilterText
         End If
+        ConnectionOptions.Dispose()
     End Sub
 
     Private Sub ButtonAuthenticate_Click(sender As Object, e As EventArgs) Handles ButtonAuthenticate.Click
