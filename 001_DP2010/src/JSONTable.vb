@@ -526,7 +526,7 @@ Public Class JSONTable
                 _FilterData = .Filter
                 _FilterString = .FilterText
             End If
-
+            .Dispose()
         End With
     End Sub
 End Class
