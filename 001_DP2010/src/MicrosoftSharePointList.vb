@@ -424,6 +424,7 @@ Public Class MicrosoftSharePointList
                 Me._FilterData = f.Filter
                 Me._FilterString = f.FilterText
             End If
+            f.Dispose()
         Catch ex As Exception
             ' Errors outside the data fetch, such as creating or showing the options dialog, reach
             ' the user here instead of only the log.
