@@ -758,8 +758,8 @@ Public Class RSSFeed
                     End If
 
                     ' With randomizing on, NewData is held back here. When OpenData runs from
-                    ' GetData, RandomizeRows then raises NewData for the shuffled table.
-                    ' Timer-driven calls raise no NewData while randomizing.
+                    ' GetData, RandomizeRows then raises NewData for the shuffled table, and so
+                    ' does the timer for new data.
                     If Not _Randomize Then
                         RaiseEvent NewData(_Data)
                     End If
@@ -1162,7 +1162,9 @@ Public Class RSSFeed
                                    Handles _tmrRefresh.Elapsed
 
         Try
+            Dim OldData As DataTable = _Data
             OpenData()
+            If _Randomize AndAlso OldData IsNot _Data Then RandomizeRows()
         Catch ex As Exception
             Throw New Exception(ex.Message)
         Finally
