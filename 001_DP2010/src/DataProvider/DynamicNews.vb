@@ -1426,7 +1426,9 @@ Public Class DynamicNews
     ''' </summary>
     Private Sub _tmrRefresh_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles _tmrRefresh.Elapsed
         Try
+            Dim OldData As DataTable = _Data
             Me.OpenData()
+            If _Randomize AndAlso OldData IsNot _Data Then RandomizeRows()
         Catch ex As Exception
             Throw New Exception(ex.Message)
         Finally
