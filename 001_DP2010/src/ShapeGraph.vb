@@ -212,7 +212,7 @@ Public Class ShapeGraph
             If CheckBoxCopyColumnNameInFirstRow.Checked And NumericUpDownStartFillingRows.Value = 1 Then
                 NumericUpDownStartFillingRows.Minimum = 2
                 NumericUpDownStartFillingRows.Value = 2
-            ElseIf Not CheckBoxCopyColumnNameInFirstRow.Checked And NumericUpDownStartFillingRows.Value = 2 Then
+            ElseIf Not CheckBoxCopyColumnNameInFirstRow.Checked Then
                 NumericUpDownStartFillingRows.Minimum = 1
             End If
         End If
@@ -236,6 +236,7 @@ Public Class ShapeGraph
                 width = newWidth
             End If
         Next
+        g.Dispose()
         senderComboBox.DropDownWidth = width
     End Sub
 
