@@ -258,7 +258,7 @@ Public Class ShapePointer
         ' Maximum pulls any larger Value down to it.
         Me.NumericUpDownScaleX.Maximum = UInt16.MaxValue * 1000
 
-        If Me.NumericUpDownScaleX.Value = Nothing Then
+        If Me.NumericUpDownScaleY.Value = Nothing Then
             Me.NumericUpDownScaleY.Value = pres.PageSetup.SlideHeight
         End If
         Me.NumericUpDownScaleY.Minimum = 1
@@ -288,6 +288,7 @@ Public Class ShapePointer
             If width < newWidth Then width = newWidth
         Next
         senderComboBox.DropDownWidth = width
+        g1.Dispose()
 
     End Sub
 
@@ -438,6 +439,7 @@ Public Class ShapePointer
             If width < newWidth Then width = newWidth
         Next
         senderComboBox.DropDownWidth = width
+        g1.Dispose()
 
     End Sub
 
@@ -454,6 +456,7 @@ Public Class ShapePointer
             If width < newWidth Then width = newWidth
         Next
         senderComboBox.DropDownWidth = width
+        g1.Dispose()
 
     End Sub
     Private Sub ComboBoxRotation_DropDown(sender As Object, e As System.EventArgs) Handles ComboBoxRotation.DropDown
@@ -469,6 +472,7 @@ Public Class ShapePointer
             If width < newWidth Then width = newWidth
         Next
         senderComboBox.DropDownWidth = width
+        g1.Dispose()
 
     End Sub
     Private Sub ComboBoxFontColor_DropDown(sender As Object, e As System.EventArgs) Handles ComboBoxFontColor.DropDown
@@ -484,6 +488,7 @@ Public Class ShapePointer
             If width < newWidth Then width = newWidth
         Next
         senderComboBox.DropDownWidth = width
+        g1.Dispose()
 
     End Sub
     Private Sub ComboBoxFillColor_DropDown(sender As Object, e As System.EventArgs) Handles ComboBoxFillColor.DropDown
@@ -499,6 +504,7 @@ Public Class ShapePointer
             If width < newWidth Then width = newWidth
         Next
         senderComboBox.DropDownWidth = width
+        g1.Dispose()
 
     End Sub
     Private Sub ComboBoxCaption_DropDown(sender As Object, e As System.EventArgs) Handles ComboBoxCaption.DropDown
@@ -514,6 +520,7 @@ Public Class ShapePointer
             If width < newWidth Then width = newWidth
         Next
         senderComboBox.DropDownWidth = width
+        g1.Dispose()
 
     End Sub
 
@@ -668,7 +675,7 @@ Public Class ShapePointer
             End If
 
             If Me.ComboBoxCaption.Items.Count > 0 Then
-                If _ColumnY Is Nothing Then
+                If _caption Is Nothing Then
                     Me.ComboBoxCaption.SelectedIndex = 0
                 Else
                     If _caption IsNot Nothing AndAlso Me.ComboBoxCaption.Items.Contains(_caption) Then
