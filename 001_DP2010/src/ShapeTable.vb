@@ -287,6 +287,10 @@ Public Class ShapeTable
             Me.UseWaitCursor = True
             _shown = True
 
+            If Me.CheckBoxCopyColumnNameInFirstRow.Checked Then
+                Me.NumericUpDownStartFillingRows.Minimum = 2
+            End If
+
             Me.Refresh()
             ' A Nothing _DataConnections throws here. The catch reports it, and the connection
             ' controls stay disabled.
@@ -335,8 +339,8 @@ Public Class ShapeTable
 
     Private Sub CheckBoxCopyColumnNameInFirstRow_CheckedChanged(sender As Object, e As System.EventArgs) Handles CheckBoxCopyColumnNameInFirstRow.CheckedChanged
 
-        ' Only reacts after Shown, so a value set through CopyColumnNameInFirstRow before showing
-        ' leaves the row minimum at 1.
+        ' Only reacts after Shown. ShapeTable_Shown applies a value set through
+        ' CopyColumnNameInFirstRow before showing.
         If _shown Then
             If CheckBoxCopyColumnNameInFirstRow.Checked Then
 
