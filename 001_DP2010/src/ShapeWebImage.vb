@@ -169,6 +169,7 @@ Public Class ShapeWebImage
                 My.Settings.ShowTipShapeWebsitePicture = False
                 My.Settings.Save()
             End If
+            frmTip.Dispose()
         End If
     End Sub
 
