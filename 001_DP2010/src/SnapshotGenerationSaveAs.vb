@@ -398,7 +398,7 @@ Public Class SnapshotGenerationSaveAs
                 'first show the name of the master connection then get its data. The result will be 
                 'placed in the DataSERver, not within this object
                 For Each dc As DataServer.DataConnection In DpPresentation.DataQueries
-                    If dc.ID = MasterConnection.ID Then
+                    If Not MasterConnection Is Nothing AndAlso dc.ID = MasterConnection.ID Then
                         'this is our master connection, show the display name in the textbox
                         TextBoxMasterConnection.Text = dc.DisplayName
                     End If
@@ -414,7 +414,9 @@ Public Class SnapshotGenerationSaveAs
                 'because if we select from a data connection, the dataserver has no knowledge yet of the connection data)
                 'take data of the master table
 
-                SelectedDataTable = Me.DataServer.GetData(CurrentPresentation.FullName, MasterConnection.ID)
+                If Not MasterConnection Is Nothing Then
+                    SelectedDataTable = Me.DataServer.GetData(CurrentPresentation.FullName, MasterConnection.ID)
+                End If
 
                 'copy this to the combobox
                 If Not SelectedDataTable Is Nothing Then
@@ -439,7 +441,7 @@ Public Class SnapshotGenerationSaveAs
             'this routine must be called here because we need the selected table for validation
             SetFilenamePreview()
         Catch ex As Exception
-            Throw ex
+            MsgBox("Error: " & ex.Message, MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, "DataPoint Standard")
         End Try
     End Sub
 
