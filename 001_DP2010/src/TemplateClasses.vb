@@ -163,7 +163,7 @@ Partial Public Class Template : Inherits BaseTemplate
                 _ReturnFields = Me._SQLFieldNames
             End If
 
-            Return _ReturnFields
+            Return Me._SQLFieldNames
         End Get
     End Property
 End Class
