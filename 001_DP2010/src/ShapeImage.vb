@@ -302,7 +302,9 @@ Public Class ShapeImage
     ''' </summary>
     Private Sub CancelPreviewData()
         Me.LabelPreview.Text = ""
+        Dim oldImage As Image = Me.PictureBoxPreview.Image
         Me.PictureBoxPreview.Image = Nothing
+        If oldImage IsNot Nothing Then oldImage.Dispose()
         Me.LabelPreview.Refresh()
         Me.PictureBoxPreview.Refresh()
     End Sub
@@ -370,7 +372,9 @@ Public Class ShapeImage
                     ' A local path is only loaded when the file exists. Any load failure leaves
                     ' the picture empty.
                     If Value.ToLower.StartsWith("http") Then
-                        Me.PictureBoxPreview.Image = Image.FromFile(Value)
+                        Using wc As New Net.WebClient
+                            Me.PictureBoxPreview.Image = Image.FromStream(New IO.MemoryStream(wc.DownloadData(Value)))
+                        End Using
                     ElseIf IO.File.Exists(Value) Then
                         Me.PictureBoxPreview.Image = Image.FromFile(Value)
                     Else
