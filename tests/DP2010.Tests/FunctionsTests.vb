@@ -259,4 +259,17 @@ Public Class FormResourcesTests
         Pres.Close()
     End Sub
 
+    ''' <summary>
+    ''' A new pointer has no scale stored, so its dialog offers the slide's height as the Y scale.
+    ''' </summary>
+    <Fact>
+    Public Sub ANewPointerTakesTheSlideHeightAsItsYScale()
+        Dim Pres As Microsoft.Office.Interop.PowerPoint.Presentation = _AddIn.App.Presentations.Add()
+        Using Dialog As New ShapePointer With {.ScaleX = 0, .ScaleY = 0}
+            Dialog.Loaded()
+            Assert.Equal(CDbl(Pres.PageSetup.SlideHeight), Dialog.ScaleY)
+        End Using
+        Pres.Close()
+    End Sub
+
 End Class
