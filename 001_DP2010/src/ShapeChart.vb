@@ -202,8 +202,8 @@ Public Class ShapeChart
             NumericUpDownStartFillingRows.Enabled = True
             NumericUpDownStartFillingColumns.Enabled = True
             ' Automatic row adjustment is not offered when the chart will scroll.
-            CheckBoxAdjustNumberOfRows.Enabled = Not _WillScroll
-            CheckBoxAdjustNumberOfColumns.Enabled = True
+            CheckBoxAdjustNumberOfRows.Enabled = Not _WillScroll AndAlso Not CheckBoxManualDataSelection.Checked
+            CheckBoxAdjustNumberOfColumns.Enabled = Not CheckBoxManualDataSelection.Checked
             CheckBoxSwitchRowsColumns.Enabled = True
             CheckBoxActivateDatasheet.Enabled = True
             CheckBoxManualDataSelection.Enabled = True
@@ -223,11 +223,11 @@ Public Class ShapeChart
         ' during setup do not move Minimum.
         If _shown Then
             ' Raising Minimum to 2 stops the user from choosing row 1 while names fill it.
-            ' Unchecking lowers it back to 1 only when the row is still 2.
+            ' Unchecking lowers it back to 1.
             If CheckBoxCopyColumnNameInFirstRow.Checked = True And NumericUpDownStartFillingRows.Value = 1 Then
                 NumericUpDownStartFillingRows.Minimum = 2
                 NumericUpDownStartFillingRows.Value = 2
-            ElseIf CheckBoxCopyColumnNameInFirstRow.Checked = False And NumericUpDownStartFillingRows.Value = 2 Then
+            ElseIf CheckBoxCopyColumnNameInFirstRow.Checked = False Then
                 NumericUpDownStartFillingRows.Minimum = 1
             End If
         End If
