@@ -175,7 +175,7 @@ Public Class SlideProperties
     Private Sub SlideProperties_Shown(sender As Object, e As System.EventArgs) Handles MyBase.Shown
     End Sub
 
-    Private Sub ComboBoxConnectionObjects_DropDown(sender As Object, e As System.EventArgs)
+    Private Sub ComboBoxConnectionObjects_DropDown(sender As Object, e As System.EventArgs) Handles ComboBoxConnectionObjects.DropDown
         Dim control As ComboBox = CType(sender, ComboBox)
         Dim maxWidth As Integer = control.DropDownWidth
         Dim temp As Integer = 0
