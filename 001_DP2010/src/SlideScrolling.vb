@@ -421,6 +421,7 @@ Public Class SlideScrolling
                 End With
             End If
         End If
+        f.Dispose()
     End Sub
 
     Private Sub CheckBoxGroupingEnabled_CheckedChanged(sender As Object, e As EventArgs) Handles CheckBoxGroupingEnabled.CheckedChanged
