@@ -405,6 +405,7 @@ Public Class OpenConnections
                 My.Settings.ShowTipConnectionsRefresh = False
                 My.Settings.Save()
             End If
+            frm.Dispose()
         End If
 
     End Sub
