@@ -277,6 +277,7 @@ Public Class PresentationProperties
                         My.Settings.Save()
                     End If
                 End If
+                FormTip.Dispose()
             End If
         End If
 
