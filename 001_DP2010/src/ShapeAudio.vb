@@ -52,6 +52,7 @@ Public Class ShapeAudio
                 My.Settings.ShowTipShapeAudio = False
                 My.Settings.Save()
             End If
+            _FormTip.Dispose()
         End If
     End Sub
 
