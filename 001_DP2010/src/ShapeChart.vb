@@ -162,6 +162,7 @@ Public Class ShapeChart
                     My.Settings.Save()
                 End If
             End If
+            tip.Dispose()
         End If
 
 
