@@ -137,6 +137,7 @@ Public Class ShapeClock
                 My.Settings.ShowTipShapeClock = False
                 My.Settings.Save()
             End If
+            _FormTip.Dispose()
         End If
     End Sub
 
