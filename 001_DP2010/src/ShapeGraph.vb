@@ -150,6 +150,7 @@ Public Class ShapeGraph
                         My.Settings.Save()
                     End If
                 End If
+                formTip.Dispose()
             End If
         End If
     End Sub
