@@ -413,6 +413,7 @@ Public Class ShapeImage
                         My.Settings.Save()
                     End If
                 End If
+                _FormTip.Dispose()
             End If
         End If
     End Sub
