@@ -518,6 +518,7 @@ Public Class ShapeMeter
                 My.Settings.Save()
 
             End If
+            FormTip.Dispose()
 
         End If
     End Sub
