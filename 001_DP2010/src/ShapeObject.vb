@@ -52,6 +52,7 @@ Public Class ShapeObject
                 My.Settings.ShowTipShapeObject = False
                 My.Settings.Save()
             End If
+            _FormTip.Dispose()
         End If
     End Sub
 
