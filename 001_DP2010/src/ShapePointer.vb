@@ -576,6 +576,7 @@ Public Class ShapePointer
                 My.Settings.ShowTipShapePointer = False
                 My.Settings.Save()
             End If
+            tip.Dispose()
         End If
 
     End Sub
