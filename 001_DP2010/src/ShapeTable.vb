@@ -276,6 +276,7 @@ Public Class ShapeTable
                         My.Settings.Save()
                     End If
                 End If
+                frmTip.Dispose()
             End If
         End If
 
@@ -454,6 +455,7 @@ Public Class ShapeTable
                                     My.Settings.Save()
                                 End If
                             End If
+                            frmTip.Dispose()
                         End If
 
                 End Select
