@@ -524,6 +524,7 @@ Public Class ShapeTextbox
                 My.Settings.ShowTipShapeTextbox = False
                 My.Settings.Save()
             End If
+            _FormTip.Dispose()
         End If
     End Sub
 
