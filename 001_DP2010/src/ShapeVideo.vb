@@ -52,6 +52,7 @@ Public Class ShapeVideo
                 My.Settings.ShowTipShapeVideo = False
                 My.Settings.Save()
             End If
+            _FormTip.Dispose()
         End If
     End Sub
 
