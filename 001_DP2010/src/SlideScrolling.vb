@@ -478,6 +478,7 @@ Public Class SlideScrolling
                         My.Settings.Save()
                     End If
                 End If
+                f.Dispose()
             End If
 
             Dim lbox As ListBox = Me.ListBoxAvailableConnections
