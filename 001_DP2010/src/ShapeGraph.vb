@@ -162,6 +162,9 @@ Public Class ShapeGraph
             UseWaitCursor = True
 
             _shown = True
+            If CheckBoxCopyColumnNameInFirstRow.Checked Then
+                NumericUpDownStartFillingRows.Minimum = 2
+            End If
             Refresh()
 
             ' DataConnections must be assigned before showing. If it is Nothing, the loop throws
