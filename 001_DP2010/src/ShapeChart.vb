@@ -173,6 +173,9 @@ Public Class ShapeChart
             Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
             Me.UseWaitCursor = True
             _shown = True
+            If CheckBoxCopyColumnNameInFirstRow.Checked Then
+                NumericUpDownStartFillingRows.Minimum = 2
+            End If
             ' Refresh paints the wait cursor before the list is filled.
             Me.Refresh()
 
