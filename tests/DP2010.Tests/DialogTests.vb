@@ -229,4 +229,17 @@ Public Class DialogTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' A table restored with column names in row 1 keeps its data from row 2: the start row can't be
+    ''' lowered onto the names.
+    ''' </summary>
+    <Fact>
+    Public Sub ATableRestoredWithColumnNamesCantStartItsDataOnTheNamesRow()
+        Dim d As New ShapeTable With {.DataConnections = New List(Of DataServer.DataConnection), .CopyColumnNameInFirstRow = True, .StartFillingRowsAt = 2}
+        AddHandler d.Shown, Sub() d.NumericUpDownStartFillingRows.DownButton()
+        Assert.Equal(DialogResult.OK, ClickOK(d, d.OK_Button))
+        Assert.Equal(2.0, d.StartFillingRowsAt)
+        d.Dispose()
+    End Sub
+
 End Class
