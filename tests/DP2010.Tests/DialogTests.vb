@@ -242,4 +242,23 @@ Public Class DialogTests
         d.Dispose()
     End Sub
 
+    ''' <summary>
+    ''' Once the column names are unticked again, data may start at row 1, also after the start
+    ''' row was raised meanwhile.
+    ''' </summary>
+    <Fact>
+    Public Sub AChartsDataCanStartAtRow1AgainOnceTheColumnNamesAreUnticked()
+        Dim d As New ShapeChart With {.DataConnections = New List(Of DataServer.DataConnection)}
+        AddHandler d.Shown, Sub()
+                                d.CheckBoxCopyColumnNameInFirstRow.Checked = True
+                                d.NumericUpDownStartFillingRows.UpButton()
+                                d.CheckBoxCopyColumnNameInFirstRow.Checked = False
+                                d.NumericUpDownStartFillingRows.DownButton()
+                                d.NumericUpDownStartFillingRows.DownButton()
+                            End Sub
+        Assert.Equal(DialogResult.OK, ClickOK(d, d.OK_Button))
+        Assert.Equal(1.0, d.StartFillingRowsAt)
+        d.Dispose()
+    End Sub
+
 End Class
