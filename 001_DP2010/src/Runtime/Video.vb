@@ -30,6 +30,7 @@ Public Class Video
     Private _IntelligentRefreshing As Boolean = True
 
     Private _ScrollNextThread As Thread    'used for ScrollNext()
+    Private ReadOnly _TickLock As New Object
 
     Public Sub New(ByVal Designing As Boolean, _
                    ByVal PresentationFileName As String, _
@@ -125,6 +126,7 @@ Public Class Video
             Else
                 If _tmr IsNot Nothing Then
                     _tmr.Stop()
+                    _tmr.Dispose()
                     _tmr = Nothing
                 End If
             End If
@@ -262,6 +264,7 @@ Public Class Video
     ''' Runs on a thread-pool thread. Any error is swallowed so the timer keeps running.
     ''' </summary>
     Private Sub _tmr_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles _tmr.Elapsed
+        If Not Monitor.TryEnter(_TickLock) Then Exit Sub
         Try
             'Dont refresh if slideshow not running
             If _SlideShowWindow IsNot Nothing Then
@@ -278,6 +281,8 @@ Public Class Video
             End If
         Catch ex As Exception
 
+        Finally
+            Monitor.Exit(_TickLock)
         End Try
     End Sub
 
