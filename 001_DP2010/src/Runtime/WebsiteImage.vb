@@ -55,7 +55,7 @@ Public Class WebsiteImage
                 UseTemp = True
             End If
 
-            If System.IO.Directory.Exists(System.IO.Path.GetDirectoryName(PictureFilename)) = False Then
+            If String.IsNullOrEmpty(PictureFilename) OrElse System.IO.Directory.Exists(System.IO.Path.GetDirectoryName(PictureFilename)) = False Then
                 UseTemp = True
             End If
 
@@ -155,6 +155,7 @@ Public Class WebsiteImage
             Else
                 If _tmr IsNot Nothing Then
                     _tmr.Stop()
+                    _tmr.Dispose()
                     _tmr = Nothing
                 End If
             End If
@@ -205,9 +206,9 @@ Public Class WebsiteImage
 
             ' to use NReco converter we need to specify path to the wkhtmltopdf binary:
             converter = New NReco.ImageGenerator.HtmlToImageConverter
-            ' Delay is in seconds and gets three zeros appended to make milliseconds, so a Delay
+            ' Delay is in seconds and is multiplied by 1000 to make whole milliseconds, so a Delay
             ' of 2 gives "--javascript-delay 2000".
-            converter.CustomArgs = "--javascript-delay " & _Delay & "000    --debug-javascript"
+            converter.CustomArgs = "--javascript-delay " & CInt(_Delay * 1000) & "    --debug-javascript"
 
             ' The tool path is relative to the add-in assembly, so the Tools folder must sit
             ' beside it. A 64-bit process uses the 64-bit binary.
@@ -275,9 +276,13 @@ Public Class WebsiteImage
         Dim pos As Integer = Shape.ZOrderPosition
         Dim sh As Microsoft.Office.Interop.PowerPoint.Shape
 
-        ' The picture is linked, not embedded, and placed on the old shape's bounds. _ParentSlide
-        ' is only set when the shape was on a slide.
-        sh = _ParentSlide.Shapes.AddPicture(fn, MsoTriState.msoTrue, MsoTriState.msoFalse, Shape.Left, Shape.Top, Shape.Width, Shape.Height)
+        ' The picture is linked, not embedded, and placed on the old shape's bounds. Without a
+        ' parent slide, the shape's own parent (a layout or master) receives it.
+        If _ParentSlide IsNot Nothing Then
+            sh = _ParentSlide.Shapes.AddPicture(fn, MsoTriState.msoTrue, MsoTriState.msoFalse, Shape.Left, Shape.Top, Shape.Width, Shape.Height)
+        Else
+            sh = Shape.Parent.Shapes.AddPicture(fn, MsoTriState.msoTrue, MsoTriState.msoFalse, Shape.Left, Shape.Top, Shape.Width, Shape.Height)
+        End If
 
         ' Formatting and animation are copied before Shape.Delete, because PickUp needs a live
         ' source shape. Failures are ignored so the swap still completes.
@@ -415,6 +420,10 @@ Public Class WebsiteImage
             _Alive = value
             If _Alive Then
                 If _RefreshContinuously Then
+                    If _tmr IsNot Nothing Then
+                        _tmr.Stop()
+                        _tmr.Dispose()
+                    End If
                     _tmr = New System.Timers.Timer
                     ' RefreshRate is in seconds and Timer.Interval is in milliseconds, so a rate
                     ' of 5 gives a 5000 ms tick.
