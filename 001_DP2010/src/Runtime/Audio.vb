@@ -36,6 +36,7 @@ Public Class Audio
     Private _AutoRefreshRate As Double = 1000
 
     Private _ScrollNextThread As Thread
+    Private ReadOnly _TickLock As New Object
 
     ''' <summary>
     ''' AudioColumnContains arrives as the object enum and is cast by numeric value, so both enums
@@ -122,6 +123,7 @@ Public Class Audio
             Else
                 If _tmr IsNot Nothing Then
                     _tmr.Stop()
+                    _tmr.Dispose()
                     ' Clearing the WithEvents field also detaches the Elapsed handler.
                     _tmr = Nothing
                 End If
@@ -253,6 +255,7 @@ Public Class Audio
     ''' clip is swapped before the slide is reached. All errors are swallowed.
     ''' </summary>
     Private Sub _tmr_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles _tmr.Elapsed
+        If Not Monitor.TryEnter(_TickLock) Then Exit Sub
         Try
             If _SlideShowWindow IsNot Nothing Then
                 If _SlideShowWindow.View.CurrentShowPosition = _SlideNumber Then
@@ -265,6 +268,8 @@ Public Class Audio
             End If
         Catch ex As Exception
 
+        Finally
+            Monitor.Exit(_TickLock)
         End Try
     End Sub
 
