@@ -173,6 +173,7 @@ Partial Public Class Chart
             Else
                 If _tmr IsNot Nothing Then
                     _tmr.Stop()
+                    _tmr.Dispose()
                     _tmr = Nothing
                 End If
             End If
