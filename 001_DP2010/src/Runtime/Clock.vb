@@ -104,6 +104,7 @@ Namespace Runtime
                 Else
                     If Not _tmr Is Nothing Then
                         _tmr.Stop()
+                        _tmr.Dispose()
                         _tmr = Nothing
                     End If
                 End If
