@@ -187,6 +187,7 @@ Public Class Graph
             Else
                 If Not _tmr Is Nothing Then
                     _tmr.Stop()
+                    _tmr.Dispose()
                     _tmr = Nothing
                 End If
             End If
