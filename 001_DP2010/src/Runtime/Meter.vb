@@ -215,6 +215,7 @@ Partial Public Class Meter
             Else
                 If Not _tmr Is Nothing Then
                     _tmr.Stop()
+                    _tmr.Dispose()
                     _tmr = Nothing
                 End If
             End If
