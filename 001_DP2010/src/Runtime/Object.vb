@@ -110,6 +110,7 @@ Public Class [Object]
 			Else
 				If _tmr IsNot Nothing Then
 					_tmr.Stop()
+					_tmr.Dispose()
 					_tmr = Nothing
 				End If
 			End If
