@@ -133,6 +133,7 @@ Public Class Pointer
 			Else
 				If _tmr IsNot Nothing Then
 					_tmr.Stop()
+					_tmr.Dispose()
 					_tmr = Nothing
 				End If
 			End If
