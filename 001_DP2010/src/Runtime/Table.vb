@@ -262,6 +262,7 @@ Public Class Table
             Else
                 If _tmr IsNot Nothing Then
                     _tmr.Stop()
+                    _tmr.Dispose()
                     _tmr = Nothing
                 End If
             End If
