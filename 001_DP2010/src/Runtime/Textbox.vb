@@ -309,6 +309,7 @@ Public Class Textbox
             Else
                 If _tmr IsNot Nothing Then
                     _tmr.Stop()
+                    _tmr.Dispose()
                     _tmr = Nothing
                 End If
             End If
