@@ -805,6 +805,10 @@ Public Class Textbox
                 'Alternate
                 If _Alternate = True Then
                     _AlternatePosition = 0
+                    If _tmrAlternate IsNot Nothing Then
+                        _tmrAlternate.Stop()
+                        _tmrAlternate.Dispose()
+                    End If
                     _tmrAlternate = New Timers.Timer
                     _tmrAlternate.Interval = _AlternateInterval * 1000
                     _tmrAlternate.AutoReset = True
