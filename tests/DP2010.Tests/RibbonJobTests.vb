@@ -251,4 +251,18 @@ Public Class RibbonJobTests
         _Pres.Close()
     End Sub
 
+    ''' <summary>
+    ''' A web image with no picture file name is captured into a temporary picture that replaces
+    ''' the shape on its slide.
+    ''' </summary>
+    <Fact>
+    Public Sub AWebImageWithoutAPictureFileIsCapturedIntoATemporaryPicture()
+        Dim Pic As PowerPoint.Shape = _Pres.Slides(1).Shapes.AddPicture(_File, MsoTriState.msoFalse, MsoTriState.msoTrue, 10, 60, 100, 80)
+        Dim Web As New Runtime.WebsiteImage(False, _Pres.FullName, Pic, "http://localhost/", "", False, 800, 600, 30, 1, True, False, False, False, 0)
+        Web.Apply()
+        Assert.NotSame(Pic, Web.Shape)
+        Assert.True(File.Exists(Web.Shape.LinkFormat.SourceFullName))
+        _Pres.Close()
+    End Sub
+
 End Class
