@@ -181,17 +181,20 @@ Public Class TextfileConnection
                 ' Any download failure only leaves the file invalid; the exception text is not
                 ' kept.
                 Try
-                    Dim client As New WebClient
-                    ' These are process-wide settings, so every later web request in the add-in
-                    ' also uses TLS 1.2 only. They are set before OpenRead because they apply to
-                    ' connections opened afterwards.
-                    Net.ServicePointManager.Expect100Continue = True
-                    Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
+                    Using client As New WebClient
+                        ' These are process-wide settings, so every later web request in the add-in
+                        ' also uses TLS 1.2 only. They are set before OpenRead because they apply to
+                        ' connections opened afterwards.
+                        Net.ServicePointManager.Expect100Continue = True
+                        Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
 
-                    ' The whole file is downloaded only to prove it can be read. The content is
-                    ' discarded, and the dialog waits until the download ends.
-                    Call New IO.StreamReader(client.OpenRead(File)).ReadToEnd()
-                    fileValid = True
+                        ' The whole file is downloaded only to prove it can be read. The content is
+                        ' discarded, and the dialog waits until the download ends.
+                        Using reader As New IO.StreamReader(client.OpenRead(File))
+                            reader.ReadToEnd()
+                        End Using
+                        fileValid = True
+                    End Using
                 Catch : End Try
             End If
         End If
@@ -377,12 +380,15 @@ Public Class TextfileConnection
                     ' This inner Try keeps network errors away from the outer Catch, so a failed
                     ' download is reported as a missing file rather than with the network message.
                     Try
-                        Dim client As New WebClient
-                        Net.ServicePointManager.Expect100Continue = True
-                        Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
+                        Using client As New WebClient
+                            Net.ServicePointManager.Expect100Continue = True
+                            Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
 
-                        Call New IO.StreamReader(client.OpenRead(File)).ReadToEnd()
-                        fileValid = True
+                            Using reader As New IO.StreamReader(client.OpenRead(File))
+                                reader.ReadToEnd()
+                            End Using
+                            fileValid = True
+                        End Using
                     Catch : End Try
                 End If
             End If
