@@ -102,7 +102,7 @@ Partial Public Class Twitter
                 DownloadUserProfileImages = value.Twitter.DownloadUserProfileImages
                 DownloadFeaturedImages = value.Twitter.DownloadFeaturedImages
                 ExcludeRetweets = value.Twitter.ExcludeRetweets
-
+                RefreshContinuously = value.Twitter.RefreshContinuously
                 RefreshRate = value.Twitter.RefreshRate
                 #Region "3 Default Advanced Items"
                 _ServerSideFirstRows = value.Twitter.ServerSideFirstRows
@@ -306,6 +306,7 @@ Partial Public Class Twitter
             Cursor = Cursors.Default
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "DataPoint Standard")
         Finally
+            UseWaitCursor = False
             Cursor = Cursors.Default
         End Try
 
