@@ -93,6 +93,11 @@ Public Class XMLTable
             ' its current value.
             _id = value.ID
             If Not value.XMLFile Is Nothing Then
+                _UseProxy = value.XMLFile.UseProxy
+                _ProxyServer = value.XMLFile.ProxyServer
+                _ProxyPort = value.XMLFile.ProxyPort
+                _ProxyUsername = value.XMLFile.ProxyUsername
+                _ProxyPassword = value.XMLFile.ProxyPassword
                 File = value.XMLFile.Filename
                 ' This must follow File, because the table can only be selected once File has
                 ' filled the list box.
@@ -122,11 +127,6 @@ Public Class XMLTable
                 _ColumnSelection = value.XMLFile.ColumnSelection
                 _ColumnsRightToLeft = value.XMLFile.ColumnsRightToLeft
                 _Randomize = value.XMLFile.Randomize
-                _UseProxy = value.XMLFile.UseProxy
-                _ProxyServer = value.XMLFile.ProxyServer
-                _ProxyPort = value.XMLFile.ProxyPort
-                _ProxyUsername = value.XMLFile.ProxyUsername
-                _ProxyPassword = value.XMLFile.ProxyPassword
             End If
         End Set
     End Property
