@@ -100,6 +100,11 @@ Public Class oDataTable
                 _username = value.oData.Username
                 _password = value.oData.Password
                 _AuthenticationScheme = value.oData.AuthenticationScheme
+                _UseProxy = value.oData.UseProxy
+                _ProxyServer = value.oData.ProxyServer
+                _ProxyPort = value.oData.ProxyPort
+                _ProxyUsername = value.oData.ProxyUsername
+                _ProxyPassword = value.oData.ProxyPassword
                 Try
                     ' Errors from loading the table list are ignored so the rest of the settings
                     ' still load. It must run before DataTable is assigned, because that setter
@@ -135,11 +140,6 @@ Public Class oDataTable
                 _ColumnsRightToLeft = value.oData.ColumnsRightToLeft
                 _FilterData = value.oData.FilterData
                 _FilterString = value.oData.FilterString
-                _UseProxy = value.oData.UseProxy
-                _ProxyServer = value.oData.ProxyServer
-                _ProxyPort = value.oData.ProxyPort
-                _ProxyUsername = value.oData.ProxyUsername
-                _ProxyPassword = value.oData.ProxyPassword
             End If
         End Set
     End Property
