@@ -258,4 +258,15 @@ Public Class ConnectionDialogTests
         Assert.Equal(2.0, c.GoogleSheets.RowSelectionStartPosition)
     End Sub
 
+    ''' <summary>
+    ''' A Twitter connection saved to refresh only once comes back from its dialog the same.
+    ''' </summary>
+    <Fact>
+    Public Sub ATwitterConnectionThatRefreshesOnlyOnceKeepsItsRefreshMode()
+        Dim Stored As DataServer.DataConnection = NewConnection(DataServer.enumConnectionTypes.Twitter, DataServer.enumConnectionLevel.Connection)
+        Stored.Twitter.RefreshContinuously = False
+        Dim d As New Twitter With {.DataConnection = Stored}
+        Assert.False(d.DataConnection.Twitter.RefreshContinuously)
+    End Sub
+
 End Class
