@@ -269,4 +269,44 @@ Public Class ConnectionDialogTests
         Assert.False(d.DataConnection.Twitter.RefreshContinuously)
     End Sub
 
+    ''' <summary>
+    ''' A saved XML query on a web address reads its tables through its saved proxy when its
+    ''' dialog opens. The proxy here (127.0.0.1) answers any request with one document; the address
+    ''' itself can't be reached.
+    ''' </summary>
+    <Fact>
+    Public Sub AnXMLQueryReadsItsTablesThroughItsSavedProxy()
+        Dim Proxy As New System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, 0)
+        Proxy.Start()
+        Dim Worker As New System.Threading.Thread(
+            Sub()
+                Try
+                    Using Client As System.Net.Sockets.TcpClient = Proxy.AcceptTcpClient(), Stream As System.Net.Sockets.NetworkStream = Client.GetStream()
+                        Dim Reader As New StreamReader(Stream)
+                        Do While Reader.ReadLine() <> ""
+                        Loop
+                        Dim Body As Byte() = System.Text.Encoding.UTF8.GetBytes("<Sales><Row><Region>North</Region></Row></Sales>")
+                        Dim Head As Byte() = System.Text.Encoding.ASCII.GetBytes("HTTP/1.1 200 OK" & vbCrLf & "Content-Type: text/xml" & vbCrLf & "Content-Length: " & Body.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
+                        Stream.Write(Head, 0, Head.Length)
+                        Stream.Write(Body, 0, Body.Length)
+                    End Using
+                Catch
+                End Try
+            End Sub)
+        Worker.IsBackground = True
+        Worker.Start()
+        Try
+            Dim Stored As DataServer.DataConnection = NewConnection(DataServer.enumConnectionTypes.XMLFile, DataServer.enumConnectionLevel.Query)
+            Stored.XMLFile.Filename = "http://sales.example.invalid/sales.xml"
+            Stored.XMLFile.DataTable = "Row"
+            Stored.XMLFile.UseProxy = True
+            Stored.XMLFile.ProxyServer = "127.0.0.1"
+            Stored.XMLFile.ProxyPort = CType(Proxy.LocalEndpoint, System.Net.IPEndPoint).Port.ToString
+            Dim d As New XMLTable With {.DataConnection = Stored}
+            Assert.Equal("Row", d.DataConnection.XMLFile.DataTable)
+        Finally
+            Proxy.Stop()
+        End Try
+    End Sub
+
 End Class
