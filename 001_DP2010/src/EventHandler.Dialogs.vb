@@ -72,6 +72,7 @@ Partial Friend Module EventHandler
         Done = True
         If NoPresentation() Then Exit Sub
         Dim f As New SnapshotGenerationSaveAs
+        f.DataServer = DPFW.DataServer : f.ActiveApplication = Globals.DataPoint.Application
         f.ShowDialog()
         f.Dispose()
     End Sub
