@@ -153,7 +153,7 @@ Public Class Ribbon
         End If
     End Sub
 
-    Private Sub ButtonPresentationSnapshotSaveAs_Click(ByVal sender As System.Object, ByVal e As Microsoft.Office.Tools.Ribbon.RibbonControlEventArgs)
+    Private Sub ButtonPresentationSnapshotSaveAs_Click(ByVal sender As System.Object, ByVal e As Microsoft.Office.Tools.Ribbon.RibbonControlEventArgs) Handles ButtonPresentationSnapshotSaveAs.Click
         EventHandler.ButtonPresentationSnapshotSaveAs()
     End Sub
 
