@@ -265,4 +265,29 @@ Public Class RibbonJobTests
         _Pres.Close()
     End Sub
 
+    ''' <summary>
+    ''' Snapshot Save As on the ribbon writes one file per row of the slide's scrolling connection,
+    ''' each named from the column chosen in its dialog.
+    ''' </summary>
+    <Fact>
+    Public Sub SnapshotSaveAsWritesAFileNamedFromTheColumnForEachRow()
+        Dim Folder As String = Path.Combine(Path.GetTempPath(), "RibbonJobTests.SaveAs")
+        If Directory.Exists(Folder) Then Directory.Delete(Folder, True)
+        Directory.CreateDirectory(Folder)
+        _Pres.SaveAs(Path.Combine(Path.GetTempPath(), "RibbonJobTests.pptx"))
+        Dim Slide As New Slide(_Pres, 1)
+        Slide.SlideDataConnections = New List(Of Design.SlideDataConnection) From {New Design.SlideDataConnection(_Pres.Slides(1), 2) With {.ScrollEnabled = True, .ScrollStep = 1}}
+        Dim Done As New Timer With {.Interval = 50}
+        AddHandler Done.Tick, Sub() Application.OpenForms.Cast(Of Form).Where(Function(m) m.GetType.Name = "MessageBoxForm").ToList.ForEach(Sub(m) m.Close())
+        Done.Start()
+        Assert.True(Answer(Of SnapshotGenerationSaveAs)(Globals.Ribbons.Ribbon1.ButtonPresentationSnapshotSaveAs,
+                                                        Sub(d)
+                                                            d.TextBoxTargetFolder.Text = Folder
+                                                            d.OK_Button.PerformClick()
+                                                        End Sub))
+        Done.Stop()
+        Assert.Equal({"North.pptx", "South.pptx"}, Directory.GetFiles(Folder).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray())
+        _Pres.Close()
+    End Sub
+
 End Class
