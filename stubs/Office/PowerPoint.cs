@@ -212,8 +212,25 @@ namespace Microsoft.Office.Interop.PowerPoint
             SaveAs(FullName);
         }
 
+        private static readonly Dictionary<PpSaveAsFileType, string> Extensions = new Dictionary<PpSaveAsFileType, string> {
+            { PpSaveAsFileType.ppSaveAsShow, ".ppsx" }, { PpSaveAsFileType.ppSaveAsPDF, ".pdf" }, { PpSaveAsFileType.ppSaveAsJPG, ".jpg" },
+            { PpSaveAsFileType.ppSaveAsPNG, ".png" }, { PpSaveAsFileType.ppSaveAsMP4, ".mp4" }, { PpSaveAsFileType.ppSaveAsWMV, ".wmv" } };
+
         public void SaveAs(string FileName, PpSaveAsFileType FileFormat = PpSaveAsFileType.ppSaveAsDefault, MsoTriState EmbedTrueTypeFonts = MsoTriState.msoFalse)
         {
+            // As the host: a name without the format's extension gets it, and pictures go one a slide
+            // into a folder of that name.
+            string ext;
+            if (Extensions.TryGetValue(FileFormat, out ext) && !FileName.EndsWith(ext, StringComparison.OrdinalIgnoreCase))
+            {
+                if (FileFormat == PpSaveAsFileType.ppSaveAsJPG || FileFormat == PpSaveAsFileType.ppSaveAsPNG)
+                {
+                    Directory.CreateDirectory(FileName);
+                    for (int i = 1; i <= Slides.Count; i++) PresentationFile.Write(this, System.IO.Path.GetFullPath(System.IO.Path.Combine(FileName, "Slide" + i + ext)));
+                    return;
+                }
+                FileName += ext;
+            }
             if (!IsPresentationFormat(FileFormat))
             {
                 // An export (PDF, pictures, video): the stand-in renders nothing and writes its own format.
