@@ -98,6 +98,8 @@ namespace Host
 
         public void Log(string message)
         {
+            // The host raises its events on its own thread, also when a worker of the add-in calls it.
+            if (InvokeRequired) { Invoke(new Action<string>(Log), message); return; }
             _log.Items.Add(DateTime.Now.ToString("HH:mm:ss ") + message);
             _log.TopIndex = Math.Max(0, _log.Items.Count - 1);
             Console.WriteLine(message);
@@ -229,6 +231,7 @@ namespace Host
         /// <summary>Shows the active presentation's slides and the current slide's shapes.</summary>
         private void Fill()
         {
+            if (InvokeRequired) { Invoke(new Action(Fill)); return; }
             _filling = true;
             try
             {
