@@ -12,8 +12,7 @@ namespace EvdeFen.Sql
         /// </summary>
         public override SqlBuilder Clone()
         {
-            SqlBuilder b = new GenernalSqlBuilder(GetDialectProcessor());
-            return b;
+            return new GenernalSqlBuilder(GetDialectProcessor());
         }
     }
 
@@ -34,8 +33,7 @@ namespace EvdeFen.Sql
 
         public override SqlBuilder Clone()
         {
-            SqlBuilder b = new SqliteSqlBuilder();
-            return b;
+            return new SqliteSqlBuilder();
         }
     }
 
@@ -55,8 +53,7 @@ namespace EvdeFen.Sql
         public override SqlBuilder Clone()
         {
             // Returns a fresh builder with the preset MySQL options.
-            SqlBuilder b = new MySQLSqlBuilder();
-            return b;
+            return new MySQLSqlBuilder();
         }
     }
 }
