@@ -108,8 +108,7 @@ namespace EvdeFen.Sql
 
         public override object Clone()
         {
-            SqlValueExpression copy = (SqlValueExpression)MemberwiseClone();
-            return copy;
+            return MemberwiseClone();
         }
     }
 }
