@@ -206,7 +206,7 @@ namespace EvdeFen.Sql
             else
             {
                 // Any action other than ADD, DROP, ALTER or RENAME throws a tokenizer error.
-                throw tokenizer.Error(MessageFormatter2.Format("Unrecognized keyword: {0}", keyword.Text));
+                throw tokenizer.Error(MessageFormatter.Format("Unrecognized keyword: {0}", keyword.Text));
             }
         }
     }

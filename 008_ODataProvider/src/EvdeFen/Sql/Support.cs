@@ -69,7 +69,7 @@ namespace SharePointProvider
         }
     }
 
-    internal static class MessageFormatter2
+    internal static class MessageFormatter
     {
         public static string Format(string format, params object[] args)
         {
