@@ -985,9 +985,9 @@ NoFile:
         Try
 
             SyncLock _SyncRoot
-                Dim tmpPrevious As DataTable = _Data
+                Dim previousData As DataTable = _Data
                 OpenData()
-                If _Randomize AndAlso _Data IsNot tmpPrevious Then RandomizeRows()
+                If _Randomize AndAlso _Data IsNot previousData Then RandomizeRows()
             End SyncLock
 
         Catch ex As Exception

@@ -872,9 +872,9 @@ Public Class GoogleCalendar
         Try
             ' With Randomize on, a timer refresh that replaced the table shuffles it and raises NewData.
             SyncLock _SyncRoot
-                Dim tmpPrevious As DataTable = _Data
+                Dim previousData As DataTable = _Data
                 OpenData()
-                If _Randomize AndAlso _Data IsNot tmpPrevious Then RandomizeRows()
+                If _Randomize AndAlso _Data IsNot previousData Then RandomizeRows()
             End SyncLock
         Catch ex As Exception
             LogMessageToFile("Timed refresh failed: " & ex.Message)

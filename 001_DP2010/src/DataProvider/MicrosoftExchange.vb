@@ -1088,9 +1088,9 @@ returnSQL:
     ''' </summary>
     Private Sub _tmrRefresh_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles _tmrRefresh.Elapsed
         Try
-            Dim tmpPrevious As DataTable = _Data
+            Dim previousData As DataTable = _Data
             OpenData()
-            If _Randomize AndAlso _Data IsNot tmpPrevious Then RandomizeRows()
+            If _Randomize AndAlso _Data IsNot previousData Then RandomizeRows()
         Catch ex As Exception
             LogMessageToFile("Timed refresh failed: " & ex.Message)
             Throw New Exception(ex.Message)

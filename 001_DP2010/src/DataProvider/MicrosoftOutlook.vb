@@ -1562,9 +1562,9 @@ Public Class MicrosoftOutlook
         ' thread that set AutoRefresh.
         Try
             SyncLock _DataLock
-                Dim tmpPrevious As DataTable = _Data
+                Dim previousData As DataTable = _Data
                 OpenData()
-                If _Randomize AndAlso _Data IsNot tmpPrevious Then RandomizeRows()
+                If _Randomize AndAlso _Data IsNot previousData Then RandomizeRows()
             End SyncLock
         Catch ex As Exception
             LogMessageToFile("Timed refresh failed: " & ex.Message)

@@ -936,10 +936,10 @@ Namespace DataProvider
 
             Try
                 SyncLock _DataLock
-                    Dim d1 As DataTable = _Data
+                    Dim previousData As DataTable = _Data
                     OpenData()
                     ' Only new data is shuffled; RandomizeRows then pushes it.
-                    If _Data IsNot d1 Then RandomizeRows()
+                    If _Data IsNot previousData Then RandomizeRows()
                 End SyncLock
 
             Catch ex As Exception
