@@ -1494,7 +1494,7 @@ Namespace Runtime
                         Select Case (RuntimeShape.ShapeType())
                             Case DP2010.Design.Shape.enumShapeType.Image
                                 Try
-                                With New qRuntimeShape
+                                With New ScrollRuntimeShape
                                     .RunTimeShapeImage = RuntimeShape.Shape
                                     .Start()
 
@@ -1512,49 +1512,49 @@ Namespace Runtime
                         Select Case (RuntimeShape.ShapeType())
 
                             Case DP2010.Design.Shape.enumShapeType.Textbox
-                                With New qRuntimeShape
+                                With New ScrollRuntimeShape
                                     .RunTimeShapeTextbox = RuntimeShape.Shape
 
                                     .Start()
                                 End With
                             Case DP2010.Design.Shape.enumShapeType.Table
-                                With New qRuntimeShape
+                                With New ScrollRuntimeShape
                                     .RunTimeShapeTable = RuntimeShape.Shape
                                     .Start()
                                 End With
                             Case DP2010.Design.Shape.enumShapeType.Chart
-                                With New qRuntimeShape
+                                With New ScrollRuntimeShape
                                     .RunTimeShapeChart = RuntimeShape.Shape
                                     .Start()
                                 End With
                             Case DP2010.Design.Shape.enumShapeType.Graph
-                                With New qRuntimeShape
+                                With New ScrollRuntimeShape
                                     .RunTimeShapeGraph = RuntimeShape.Shape
                                     .Start()
                                 End With
                             Case DP2010.Design.Shape.enumShapeType.[Object]
-                                With New qRuntimeShape
+                                With New ScrollRuntimeShape
                                     .RunTimeShapeObject = RuntimeShape.Shape
                                     .Start()
                                 End With
                             Case DP2010.Design.Shape.enumShapeType.Meter
-                                With New qRuntimeShape
+                                With New ScrollRuntimeShape
                                     .RunTimeShapeMeter = RuntimeShape.Shape
                                     .Start()
                                 End With
                             Case DP2010.Design.Shape.enumShapeType.Pointer
-                                With New qRuntimeShape
+                                With New ScrollRuntimeShape
                                     .RunTimeShapePointer = RuntimeShape.Shape
 
                                     .Start()
                                 End With
                             Case DP2010.Design.Shape.enumShapeType.Audio
-                                With New qRuntimeShape
+                                With New ScrollRuntimeShape
                                     .RunTimeShapeAudio = RuntimeShape.Shape
                                     .Start()
                                 End With
                             Case DP2010.Design.Shape.enumShapeType.Video
-                                With New qRuntimeShape
+                                With New ScrollRuntimeShape
                                     .RunTimeShapeVideo = RuntimeShape.Shape
                                     .Start()
                                 End With
@@ -1604,7 +1604,7 @@ Namespace Runtime
         ''' Carries one runtime shape for a single scroll step. Set exactly one field: Start checks
         ''' the fields in the order listed and only scrolls the first one that is not Nothing.
         ''' </summary>
-        Friend Class qRuntimeShape
+        Friend Class ScrollRuntimeShape
             Friend RunTimeShapeTextbox As Textbox
             Friend RunTimeShapeTable As Table
             Friend RunTimeShapeChart As Chart
