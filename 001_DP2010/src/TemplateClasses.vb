@@ -186,7 +186,7 @@ End Class
 ''' <summary>
 ''' Pairs a template field with a database column. Both default to "" rather than Nothing.
 ''' </summary>
-Public Class ocalMachineColumnMapping
+Public Class SQLColumnMapping
     Inherits FieldMapping
 
     Dim _FieldName As String = ""
