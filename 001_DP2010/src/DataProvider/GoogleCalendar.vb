@@ -684,7 +684,7 @@ Public Class GoogleCalendar
                 ' Both sides are UTC. With RefreshRate 60 and a last refresh at 10:00:00, the next
                 ' refresh runs after 10:01:00. The initial _LastRefresh value lies far in the
                 ' past, so the first call refreshes.
-                If CType(_LastRefresh.AddSeconds(_RefreshRate), Date) < Now.ToUniversalTime Then
+                If _LastRefresh.AddSeconds(_RefreshRate) < Now.ToUniversalTime Then
                     _NeedsRefresh = True
                 End If
             End If
