@@ -84,8 +84,7 @@ Public Class Video
     End Property
     Public Property Column() As String
         Get
-            Dim Result As Object = ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEVIDEO COLUMN")
-            Return Result
+            Return ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEVIDEO COLUMN")
         End Get
         Set(ByVal Value As String)
             WriteTag("PRESENTATIONPOINT DATAPOINT SHAPEVIDEO COLUMN", Value)
@@ -96,8 +95,7 @@ Public Class Video
     ''' </summary>
     Public Property RowNumber() As Double
         Get
-            Dim Result As Object = ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEVIDEO ROWNUMBER")
-            Return Result
+            Return ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEVIDEO ROWNUMBER")
         End Get
         Set(ByVal Value As Double)
             WriteTag("PRESENTATIONPOINT DATAPOINT SHAPEVIDEO ROWNUMBER", Value)
@@ -125,8 +123,7 @@ Public Class Video
     End Property
     Public Property VideoColumnContainsFolder() As String
         Get
-            Dim Result As Object = ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEVIDEO COLUMNCONTAINSFOLDER")
-            Return Result
+            Return ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEVIDEO COLUMNCONTAINSFOLDER")
         End Get
         Set(ByVal Value As String)
             WriteTag("PRESENTATIONPOINT DATAPOINT SHAPEVIDEO COLUMNCONTAINSFOLDER", Value)
@@ -134,8 +131,7 @@ Public Class Video
     End Property
     Public Property VideoColumnContainsExtension() As String
         Get
-            Dim Result As Object = ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEVIDEO COLUMNCONTAINSEXTENSION")
-            Return Result
+            Return ReadTag("PRESENTATIONPOINT DATAPOINT SHAPEVIDEO COLUMNCONTAINSEXTENSION")
         End Get
         Set(ByVal Value As String)
             WriteTag("PRESENTATIONPOINT DATAPOINT SHAPEVIDEO COLUMNCONTAINSEXTENSION", Value)
