@@ -424,8 +424,7 @@ Partial Public Class Connections
                     ' The comparison is ordinal and case-sensitive, so "Zeta" sorts before
                     ' "alpha" because 'Z' is 90 and 'a' is 97. A Nothing node sorts before any
                     ' node.
-                    Dim retval As Integer = String.CompareOrdinal(x.Text, y.Text)
-                    Return retval
+                    Return String.CompareOrdinal(x.Text, y.Text)
                 End If
             End If
         End Function
