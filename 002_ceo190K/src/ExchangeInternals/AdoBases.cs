@@ -7,7 +7,7 @@ namespace ceo190K {
 	/// The base of the provider's parameter: R name, avw value, e source column, avu nullable,
 	/// Y source version, i direction, s DbType (r: set explicitly), avv size (-1: from the value).
 	/// </summary>
-	public abstract class db : DbParameter {
+	public abstract class ParameterBase : DbParameter {
 		internal string R;
 		internal object avw;
 		internal string e;
@@ -98,12 +98,12 @@ namespace ceo190K {
 	}
 
 	/// <summary>The base of the provider's parameter collection.</summary>
-	public abstract class dg : DbParameterCollection {
-		protected dg() { }
+	public abstract class ParameterCollectionBase : DbParameterCollection {
+		protected ParameterCollectionBase() { }
 	}
 
 	/// <summary>The base of the provider's factory.</summary>
-	public abstract class dA : DbProviderFactory {
-		protected dA() { }
+	public abstract class ProviderFactoryBase : DbProviderFactory {
+		protected ProviderFactoryBase() { }
 	}
 }

@@ -525,7 +525,7 @@ namespace System.Data.CData.Exchange {
 
 	#region ExchangeParameter
 
-	public class ExchangeParameter : ceo190K.db , ICloneable {
+	public class ExchangeParameter : ceo190K.ParameterBase , ICloneable {
 		#region Constructors
 
 		public ExchangeParameter() : this( null ) {
@@ -593,7 +593,7 @@ namespace System.Data.CData.Exchange {
 		#region Public static methods
 
 		public static bool IsParam( string name ) {
-			return ceo190K.db.B( name );
+			return ceo190K.ParameterBase.B( name );
 		}
 		#endregion
 
@@ -706,7 +706,7 @@ namespace System.Data.CData.Exchange {
 
 	#region ExchangeParameterCollection
 
-	public class ExchangeParameterCollection : ceo190K.dg {
+	public class ExchangeParameterCollection : ceo190K.ParameterCollectionBase {
 		#region Fields
 
 		/// <summary>
@@ -914,7 +914,7 @@ namespace System.Data.CData.Exchange {
 
 	#region ExchangeProviderFactory
 
-	public class ExchangeProviderFactory : ceo190K.dA, System.IServiceProvider {
+	public class ExchangeProviderFactory : ceo190K.ProviderFactoryBase, System.IServiceProvider {
 		public static ExchangeProviderFactory Instance = new ExchangeProviderFactory();
 
 		/// <summary>
