@@ -12,18 +12,18 @@ namespace ceo190K {
 	/// set before opening (avo), the data connection (w) and the log and sync-transform handlers.
 	/// Open creates the data connection, runs the licence check (o) and opens it.
 	/// </summary>
-	public abstract partial class Wj : EvdeFen.ADO.NET.Exchange.BaseConnection {
+	public abstract partial class ConnectionBase : EvdeFen.ADO.NET.Exchange.BaseConnection {
 		/// <summary>Receives the provider's log lines.</summary>
-		public delegate void Ge(object sender, string message);
+		public delegate void LogEventHandler(object sender, string message);
 
 		internal string k = "";
 		internal ExchangeDataConnection w;
 		internal OrderedNameMap avo = new OrderedNameMap();
-		internal Ge r;
+		internal LogEventHandler r;
 		internal System.Data.CData.Exchange.SyncTransformEventHandler R;
 		internal System.Data.CData.Exchange.SyncTransformEventHandler t;
 
-		public event Ge Log {
+		public event LogEventHandler Log {
 			add { r += value; }
 			remove { r -= value; }
 		}

@@ -22,7 +22,7 @@ namespace ceo190K {
 		private bool open;
 		private bool inTransaction;
 		private int isolationLevel;
-		private Wj.Ge log;
+		private ConnectionBase.LogEventHandler log;
 		private ISchemaDefinitionSource schemaDefinition;
 		/// <summary>The information of the last result (such as the rows it affected), by name.</summary>
 		internal readonly Dictionary<string, object> LastResult = new Dictionary<string, object>();
@@ -56,7 +56,7 @@ namespace ceo190K {
 			return G("timeout", 60);
 		}
 		/// <summary>Sets the log handler; null removes it.</summary>
-		internal void u(Wj.Ge handler) {
+		internal void u(ConnectionBase.LogEventHandler handler) {
 			log = handler;
 		}
 		internal void Log(string message) {

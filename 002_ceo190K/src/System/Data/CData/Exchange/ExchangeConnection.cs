@@ -20,7 +20,7 @@ namespace System.Data.CData.Exchange {
 	[LicenseProvider(typeof(ExchangeConnectionExtraValues))]
 	[Designer("System.Data.CData.Exchange.ExchangeConnectionDesigner, System.Data.CData.Exchange.Designer, Version=19.0.0.0, Culture=neutral, PublicKeyToken=cdc168f89cffe9cf")]
 	[ToolboxItem("System.Data.CData.Exchange.ExchangeConnectionToolboxItem, System.Data.CData.Exchange.Designer, Version=19.0.0.0, Culture=neutral, PublicKeyToken=cdc168f89cffe9cf")]
-	public class ExchangeConnection : Wj, IDbConnection, IDisposable, ICloneable {
+	public class ExchangeConnection : ConnectionBase, IDbConnection, IDisposable, ICloneable {
 	
 		private string rtk;
 		private ExchangeTransaction _transaction;
@@ -144,7 +144,7 @@ namespace System.Data.CData.Exchange {
 			// escapes the constructor.
 			this.lob = LicenseManager.Validate(typeof(ExchangeConnection), this);
 		}
-		public new event Wj.Ge Log { 
+		public new event ConnectionBase.LogEventHandler Log { 
 			add { 
 				r += value;
 			} 
