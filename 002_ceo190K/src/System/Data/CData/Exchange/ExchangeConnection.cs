@@ -861,7 +861,7 @@ namespace System.Data.CData.Exchange {
 namespace System.Data.CData.Exchange
 {
 	[ComVisible(false)]
-	public class AboutExchangeConnectionTypeEditor : bEA
+	public class AboutExchangeConnectionTypeEditor : PropertyEditorBase
 	{
 		public override object EditValue(ITypeDescriptorContext context, IServiceProvider provider, object value)
 		{

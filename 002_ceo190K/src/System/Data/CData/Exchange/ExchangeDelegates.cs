@@ -30,7 +30,7 @@ namespace ceo190K {
 	/// The base of the provider's property editors. E shows the editor of the given kind; with no
 	/// window service (as here) the value is returned unchanged.
 	/// </summary>
-	public class bEA : System.Drawing.Design.UITypeEditor {
+	public class PropertyEditorBase : System.Drawing.Design.UITypeEditor {
 		public override System.Drawing.Design.UITypeEditorEditStyle GetEditStyle(System.ComponentModel.ITypeDescriptorContext context) {
 			return System.Drawing.Design.UITypeEditorEditStyle.Modal;
 		}
