@@ -277,7 +277,7 @@ namespace ceo190K {
 					}
 				}
 			}
-			new Vm(dcy).D(Q, "/json/value");
+			new ODataJsonRowReader(dcy).D(Q, "/json/value");
 		}
 	}
 }

@@ -283,9 +283,9 @@ namespace ceo190K {
 	/// map and repeat paths (and the nested repeat paths), j the collection columns, I and A take
 	/// text, A() publishes.
 	/// </summary>
-	internal class Vm : JsonRowReader {
+	internal class ODataJsonRowReader : JsonRowReader {
 		public static int ahk = 2;
-		public Vm(OperationContext settings) : base(settings) { }
+		public ODataJsonRowReader(OperationContext settings) : base(settings) { }
 		/// <summary>The collection format (json or xml) of the values: the reader writes arrays as JSON.</summary>
 		public void Y(string format) { }
 		public void I(string text) { N(text); }

@@ -82,7 +82,7 @@ namespace ceo190K {
     }
 
     public override void gJ() {
-      Vm writer = new Vm(dcy);
+      ODataJsonRowReader writer = new ODataJsonRowReader(dcy);
       writer.m(false);
       writer.D(Q, resultPath);
     }

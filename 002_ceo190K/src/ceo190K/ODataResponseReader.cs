@@ -464,7 +464,7 @@ namespace ceo190K {
                 if (this.pagingReader == null) {
                     this.pagingReader = new ODataJsonReader(settings);
                 }
-                this.pagingReader.f(Vm.ahk);
+                this.pagingReader.f(ODataJsonRowReader.ahk);
                 this.pagingReader.Y(!AL.IsNullOrEmpty(CollectionFormat) ? CollectionFormat : "json");
                 this.pagingReader.L(false);
                 this.pagingReader.B((IRowReaderOwner)this);
@@ -812,7 +812,7 @@ namespace ceo190K {
     /// JSON reader used in navigation mode. It collects next-page links from the top level and from
     /// nested navigation collections.
     /// </summary>
-    internal class ODataJsonReader : Vm, IJsonReaderEvents {
+    internal class ODataJsonReader : ODataJsonRowReader, IJsonReaderEvents {
         private TextBuilder nextPageBuilder = new TextBuilder();
         public string NextLink = null;
         public int RowCount = 0;
