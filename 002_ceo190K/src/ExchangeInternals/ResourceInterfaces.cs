@@ -1,11 +1,11 @@
 namespace ceo19.d.xC {
-	/// <summary>A holder of a resource: yO releases what it holds.</summary>
-	internal interface LN {
-		void yO();
+	/// <summary>A holder of a resource, which Release releases.</summary>
+	internal interface IResourceHolder {
+		void Release();
 	}
 
-	/// <summary>A resource that can be released (nF).</summary>
-	internal interface IrY {
-		void nF();
+	/// <summary>A resource that can be released.</summary>
+	internal interface IReleasable {
+		void Release();
 	}
 }

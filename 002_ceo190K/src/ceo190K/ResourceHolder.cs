@@ -1,12 +1,12 @@
 using ceo19.d.xC;
 namespace ceo190K {
-internal class ResourceHolder : LN {
-public void yO() {
-// Releases the held resource at most once; clearing D makes repeated calls do nothing.
-bool isEmpty = D == null;
-if (!isEmpty) { D.nF(); D = null; }
+internal class ResourceHolder : IResourceHolder {
+public void Release() {
+// Releases the held resource at most once; clearing Resource makes repeated calls do nothing.
+bool isEmpty = Resource == null;
+if (!isEmpty) { Resource.Release(); Resource = null; }
 }
-public IrY D = null;
+public IReleasable Resource = null;
 public ResourceHolder() {
 }
 }
