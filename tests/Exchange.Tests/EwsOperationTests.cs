@@ -40,10 +40,10 @@ namespace Exchange.Tests {
 				Assert.Contains("<t:DistinguishedFolderId Id=\"calendar\"/>", ews.LastRequest);
 
 				Assert.Equal(3, rows.Length);
-				Assert.Equal("2", rows[0].nX("TotalItemsInView"));
-				Assert.Equal("Weekly review", rows[1].nX("_Items_CalendarItem:Subject"));
-				Assert.Equal("AAA1", rows[1].nX("_Items_CalendarItem:ItemId@Id"));
-				Assert.Equal("Launch", rows[2].nX("_Items_CalendarItem:Subject"));
+				Assert.Equal("2", rows[0].GetAttribute("TotalItemsInView"));
+				Assert.Equal("Weekly review", rows[1].GetAttribute("_Items_CalendarItem:Subject"));
+				Assert.Equal("AAA1", rows[1].GetAttribute("_Items_CalendarItem:ItemId@Id"));
+				Assert.Equal("Launch", rows[2].GetAttribute("_Items_CalendarItem:Subject"));
 			}
 		}
 
@@ -71,8 +71,8 @@ namespace Exchange.Tests {
 				Assert.Contains("<m:SendItem SaveItemToFolder=\"true\">", ews.LastRequest);
 				Assert.Contains("<t:ItemId Id=\"AAA1\" ChangeKey=\"CK1\" />", ews.LastRequest);
 				Assert.Contains("<t:DistinguishedFolderId Id=\"sentitems\"/>", ews.LastRequest);
-				Assert.Equal("Success", rows[0].nX("ews:ResponseClass"));
-				Assert.Equal("NoError", rows[0].nX("ews:ResponseCode"));
+				Assert.Equal("Success", rows[0].GetAttribute("ews:ResponseClass"));
+				Assert.Equal("NoError", rows[0].GetAttribute("ews:ResponseCode"));
 			}
 		}
 	}

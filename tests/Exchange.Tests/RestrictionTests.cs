@@ -32,9 +32,9 @@ namespace Exchange.Tests {
 			// With both bounds the second is left to the calendar view; dates go out in ISO form.
 			Assert.Equal("<t:IsGreaterThanOrEqualTo><t:FieldURI FieldURI=\"calendar:Start\" /><t:FieldURIOrConstant><t:Constant Value=\"2024-03-01T00:00:00Z\" /></t:FieldURIOrConstant></t:IsGreaterThanOrEqualTo>",
 				Restriction("[Start] >= '2024-03-01' AND [End] <= '2024-03-31'", view));
-			Assert.Equal("true", view.nX("UseCalendarView"));
-			Assert.Equal("2024-03-01", view.nX("CalendarStartValue"));
-			Assert.Equal("2024-03-31", view.nX("CalendarEndValue"));
+			Assert.Equal("true", view.GetAttribute("UseCalendarView"));
+			Assert.Equal("2024-03-01", view.GetAttribute("CalendarStartValue"));
+			Assert.Equal("2024-03-31", view.GetAttribute("CalendarEndValue"));
 			Assert.Equal("", Restriction("IsRecurring = True", new OperationItem()));
 		}
 

@@ -79,7 +79,7 @@ namespace Exchange.Tests {
 				Assert.Contains("<t:ItemId Id=\"AAA2\" ChangeKey=\"CK2\"/>", requests[1]);
 				Assert.Contains("FieldURI=\"item:Subject\"", requests[1]);
 				Assert.Contains("<t:Subject>Moved</t:Subject>", requests[1]);
-				Assert.Equal("1", rows[0].nX("@affectedrows"));
+				Assert.Equal("1", rows[0].GetAttribute("@affectedrows"));
 			}
 		}
 
@@ -111,8 +111,8 @@ namespace Exchange.Tests {
 
 				Assert.Contains("<CreateItem", requests[0]);
 				Assert.Contains("<t:CalendarItem><t:Subject>Review</t:Subject><t:Location>Room 2</t:Location></t:CalendarItem>", requests[0]);
-				Assert.Equal("NEW1", rows[0].nX("ItemId"));
-				Assert.Equal("1", rows[0].nX("@affectedrows"));
+				Assert.Equal("NEW1", rows[0].GetAttribute("ItemId"));
+				Assert.Equal("1", rows[0].GetAttribute("@affectedrows"));
 			}
 		}
 
@@ -130,7 +130,7 @@ namespace Exchange.Tests {
 				Assert.Contains("<m:Restriction><t:IsEqualTo><t:FieldURI FieldURI=\"item:Subject\" />", requests[0]);
 				Assert.Contains("<m:DeleteItem", requests[requests.Count - 1]);
 				Assert.Contains("<t:ItemId Id=\"AAA2\" ChangeKey=\"CK2\" />", requests[requests.Count - 1]);
-				Assert.Equal("1", rows[0].nX("@affectedrows"));
+				Assert.Equal("1", rows[0].GetAttribute("@affectedrows"));
 			}
 		}
 
@@ -150,20 +150,20 @@ namespace Exchange.Tests {
 				Assert.Contains("Id=\"AAA2\"", requests[1]);
 
 				OperationItem row = Assert.Single(rows);
-				Assert.Equal("AAA2", row.nX("ItemId"));
-				Assert.Equal("Launch", row.nX("Subject"));
-				Assert.Equal("Go live", row.nX("Body"));
-				Assert.Equal("2024-03-01T09:00:00Z", row.nX("Start"));
-				Assert.Equal("Room 1", row.nX("Location"));
-				Assert.Equal("true", row.nX("IsMeeting"));
-				Assert.Equal("RecurringMaster", row.nX("CalendarItemType"));
-				Assert.Equal("WeeklyRecurrence", row.nX("Recurrence_Type"));
-				Assert.Equal("2", row.nX("Recurrence_Interval"));
-				Assert.Equal("Friday", row.nX("Recurrence_DaysOfWeek"));
-				Assert.Equal("NoEndRecurrence", row.nX("Recurrence_Duration"));
-				Assert.Equal("2024-03-01Z", row.nX("Recurrence_StartDate"));
-				Assert.Equal("ann@example.test", row.nX("OrganizerEmailAddress"));
-				Assert.Contains("<t:DeletedOccurrence>", row.nX("DeletedOccurrences_Aggregate"));
+				Assert.Equal("AAA2", row.GetAttribute("ItemId"));
+				Assert.Equal("Launch", row.GetAttribute("Subject"));
+				Assert.Equal("Go live", row.GetAttribute("Body"));
+				Assert.Equal("2024-03-01T09:00:00Z", row.GetAttribute("Start"));
+				Assert.Equal("Room 1", row.GetAttribute("Location"));
+				Assert.Equal("true", row.GetAttribute("IsMeeting"));
+				Assert.Equal("RecurringMaster", row.GetAttribute("CalendarItemType"));
+				Assert.Equal("WeeklyRecurrence", row.GetAttribute("Recurrence_Type"));
+				Assert.Equal("2", row.GetAttribute("Recurrence_Interval"));
+				Assert.Equal("Friday", row.GetAttribute("Recurrence_DaysOfWeek"));
+				Assert.Equal("NoEndRecurrence", row.GetAttribute("Recurrence_Duration"));
+				Assert.Equal("2024-03-01Z", row.GetAttribute("Recurrence_StartDate"));
+				Assert.Equal("ann@example.test", row.GetAttribute("OrganizerEmailAddress"));
+				Assert.Contains("<t:DeletedOccurrence>", row.GetAttribute("DeletedOccurrences_Aggregate"));
 			}
 		}
 
@@ -200,7 +200,7 @@ namespace Exchange.Tests {
 				Assert.Contains("<t:FolderId Id=\"F1\" ChangeKey=\"CKF\"/>", requests[1]);
 				Assert.Contains("FieldURI=\"folder:DisplayName\"", requests[1]);
 				Assert.Contains("<t:Folder><t:DisplayName>Archive 2</t:DisplayName></t:Folder>", requests[1]);
-				Assert.Equal("CKG", rows[0].nX("ChangeKey"));
+				Assert.Equal("CKG", rows[0].GetAttribute("ChangeKey"));
 			}
 		}
 
@@ -224,7 +224,7 @@ namespace Exchange.Tests {
 				Assert.Contains("<t:FieldURI FieldURI=\"calendar:RequiredAttendees\" />", update);
 				Assert.Contains("<t:EmailAddress>ann@example.test</t:EmailAddress>", update);
 				Assert.Contains("<t:EmailAddress>bob@example.test</t:EmailAddress>", update);
-				Assert.Equal("1", rows[0].nX("@affectedrows"));
+				Assert.Equal("1", rows[0].GetAttribute("@affectedrows"));
 			}
 		}
 	}

@@ -163,7 +163,7 @@ namespace ceo190K {
 		}
 
 		internal void G() {
-			rows.Sort((a, b) => string.Compare(a.nX("Name"), b.nX("Name"), StringComparison.OrdinalIgnoreCase));
+			rows.Sort((a, b) => string.Compare(a.GetAttribute("Name"), b.GetAttribute("Name"), StringComparison.OrdinalIgnoreCase));
 		}
 
 		internal SimpleList<OperationItem> L() {

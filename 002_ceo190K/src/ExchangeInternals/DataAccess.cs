@@ -151,14 +151,14 @@ namespace ceo190K {
 			}
 			int affected = 0;
 			foreach (OperationItem row in rows) {
-				affected += AL.ParseInt(row.nX("@affectedrows"), 0);
+				affected += AL.ParseInt(row.GetAttribute("@affectedrows"), 0);
 			}
 			return new ItemResultSet(new ColumnInfo[0], new OperationItem[0], affected, -1);
 		}
 
 		/// <summary>The token of the page after the given rows (their last row's rows@next), or null.</summary>
 		private static string Next(OperationItem[] rows) {
-			return rows.Length == 0 ? null : rows[rows.Length - 1].nX("rows@next");
+			return rows.Length == 0 ? null : rows[rows.Length - 1].GetAttribute("rows@next");
 		}
 
 		/// <summary>The key a procedure's name is registered under (the key that ends in ".NAME"; of the schema's operations first).</summary>
@@ -372,10 +372,10 @@ namespace ceo190K {
 		public object GetValue(int colIndex, int dataType) {
 			OperationItem row = rows[index];
 			string name = columns[colIndex].GetColumnName();
-			if (!row.Has(name) || (row.nX(name).Length == 0 && dataType != ColumnInfo.DATA_TYPE_VARCHAR)) {
+			if (!row.Has(name) || (row.GetAttribute(name).Length == 0 && dataType != ColumnInfo.DATA_TYPE_VARCHAR)) {
 				return null;
 			}
-			string text = row.nX(name);
+			string text = row.GetAttribute(name);
 			switch (dataType) {
 				case ColumnInfo.DATA_TYPE_BOOLEAN: return AL.ParseBool(text, false);
 				case ColumnInfo.DATA_TYPE_INTEGER: return int.Parse(text, CultureInfo.InvariantCulture);

@@ -109,7 +109,7 @@ namespace ceo190K {
 			}
 			LastResult.Clear();
 			if (rows.Length > 0 && rows[rows.Length - 1].Has("@affectedrows")) {
-				LastResult["@affectedrows"] = rows[rows.Length - 1].nX("@affectedrows");
+				LastResult["@affectedrows"] = rows[rows.Length - 1].GetAttribute("@affectedrows");
 			}
 			return rows;
 		}
@@ -345,10 +345,10 @@ namespace ceo190K {
 				RequestParameters extra = new RequestParameters();
 				foreach (string name in row.nO()) {
 					if (name != "TableName" && name != "Description") {
-						extra.Add(name, row.nX(name));
+						extra.Add(name, row.GetAttribute(name));
 					}
 				}
-				found.Add(new TableInfo(GetCatalogName(), GetSchemaName(), row.nX("TableName"), type, null, row.nX("Description"), false, extra));
+				found.Add(new TableInfo(GetCatalogName(), GetSchemaName(), row.GetAttribute("TableName"), type, null, row.GetAttribute("Description"), false, extra));
 			}
 			return found.ToArray();
 		}
@@ -361,20 +361,20 @@ namespace ceo190K {
 			}
 			List<ColumnInfo> columns = new List<ColumnInfo>();
 			foreach (OperationItem row in RunGraph("LISTCOLUMNS", table)) {
-				if (!AL.IsNullOrEmpty(row.nX("TableName")) && !StringHelpers.EqualsIgnoreCase(row.nX("TableName"), table)) {
+				if (!AL.IsNullOrEmpty(row.GetAttribute("TableName")) && !StringHelpers.EqualsIgnoreCase(row.GetAttribute("TableName"), table)) {
 					continue;
 				}
 				RequestParameters extra = new RequestParameters();
 				foreach (string name in row.nO()) {
 					if (name.StartsWith("other:") || name == "required" || name == "ispseudocolumn" || name == "References") {
-						extra.Add(name, row.nX(name));
+						extra.Add(name, row.GetAttribute(name));
 					}
 				}
-				string type = AL.DefaultIfEmpty(row.nX("DataTypeName"), "string");
-				bool key = AL.ParseBool(row.nX("IsKey"), false);
-				columns.Add(new ColumnInfo(columns.Count, null, GetCatalogName(), GetSchemaName(), table, null, row.nX("ColumnName"), null, DataTypeNames.DataType(type), AL.ParseInt(row.nX("ColumnSize"), 0),
-					AL.ParseInt(row.nX("NumericPrecision"), 0), AL.ParseInt(row.nX("NumericScale"), 0), type, false, true, false, AL.ParseBool(row.nX("IsNullable"), true), AL.ParseBool(row.nX("IsReadOnly"), false), key, false,
-					row.nX("Description"), AL.IsNullOrEmpty(row.nX("References")) ? null : row.nX("References"), extra));
+				string type = AL.DefaultIfEmpty(row.GetAttribute("DataTypeName"), "string");
+				bool key = AL.ParseBool(row.GetAttribute("IsKey"), false);
+				columns.Add(new ColumnInfo(columns.Count, null, GetCatalogName(), GetSchemaName(), table, null, row.GetAttribute("ColumnName"), null, DataTypeNames.DataType(type), AL.ParseInt(row.GetAttribute("ColumnSize"), 0),
+					AL.ParseInt(row.GetAttribute("NumericPrecision"), 0), AL.ParseInt(row.GetAttribute("NumericScale"), 0), type, false, true, false, AL.ParseBool(row.GetAttribute("IsNullable"), true), AL.ParseBool(row.GetAttribute("IsReadOnly"), false), key, false,
+					row.GetAttribute("Description"), AL.IsNullOrEmpty(row.GetAttribute("References")) ? null : row.GetAttribute("References"), extra));
 			}
 			return graphColumns[table] = columns.ToArray();
 		}

@@ -85,8 +85,8 @@ namespace ceo190K {
 			List<string> ids = new List<string>();
 			foreach (OperationItem item in w.Ug(new FindItemOperation(), request)) {
 				foreach (string name in item.nO()) {
-					if (name.EndsWith(":itemid@id", StringComparison.OrdinalIgnoreCase) && !AL.IsNullOrEmpty(item.nX(name))) {
-						ids.Add(item.nX(name));
+					if (name.EndsWith(":itemid@id", StringComparison.OrdinalIgnoreCase) && !AL.IsNullOrEmpty(item.GetAttribute(name))) {
+						ids.Add(item.GetAttribute(name));
 					}
 				}
 			}
@@ -105,8 +105,8 @@ namespace ceo190K {
 			request.yh("fielduri#", "item:ItemId");
 			request.yh("fieldindex#", "");
 			foreach (OperationItem item in w.Ug(new GetItemOperation(), request)) {
-				if (!AL.IsNullOrEmpty(item.nX("ews:ChangeKey"))) {
-					return item.nX("ews:ChangeKey");
+				if (!AL.IsNullOrEmpty(item.GetAttribute("ews:ChangeKey"))) {
+					return item.GetAttribute("ews:ChangeKey");
 				}
 			}
 			throw new OperationException("ExchangeError", "The item [" + itemId + "] was not found.");
@@ -121,8 +121,8 @@ namespace ceo190K {
 			request.yh("fieldname#", "FolderChangeKey");
 			request.yh("fieldotherxpath#", "/Folders/Folder/FolderId@ChangeKey");
 			foreach (OperationItem item in w.Ug(new GetFolderOperation(), request)) {
-				if (!AL.IsNullOrEmpty(item.nX("ews:FolderChangeKey"))) {
-					return item.nX("ews:FolderChangeKey");
+				if (!AL.IsNullOrEmpty(item.GetAttribute("ews:FolderChangeKey"))) {
+					return item.GetAttribute("ews:FolderChangeKey");
 				}
 			}
 			throw new OperationException("ExchangeError", "The folder [" + folderId + "] was not found.");

@@ -90,7 +90,7 @@ namespace ceo190K {
 				output.nz(row.nt());
 			}
 			foreach (string name in row.nO()) {
-				output.yc(name, row.nX(name));
+				output.yc(name, row.GetAttribute(name));
 			}
 			output.yc("@affectedrows", "1");
 			dcy.qP();
@@ -172,7 +172,7 @@ namespace ceo190K {
 		internal static OperationItem Outputs(OperationContext context) {
 			OperationItem outputs = new OperationItem();
 			AL.CopyAttributes(context.qa(), outputs, true);
-			if (AL.IsNullOrEmpty(outputs.nX("scope"))) {
+			if (AL.IsNullOrEmpty(outputs.GetAttribute("scope"))) {
 				outputs.yc("scope", "https://graph.microsoft.com/.default offline_access");
 			}
 			return outputs;
@@ -210,29 +210,29 @@ namespace ceo190K {
 	/// <summary>DISMISSEVENTREMINDER: dismisses the reminder of an event.</summary>
 	internal class GraphDismissEventReminderProcedure : GraphJsonProcedure {
 		public override void gs() {
-			string eventId = w.nX("EventId");
+			string eventId = w.GetAttribute("EventId");
 			if (AL.IsNullOrEmpty(eventId)) {
 				throw GraphResources.K("500", "Column {0} is required", "EventId");
 			}
-			g = w.nX("url") + O + "events/" + Uri.EscapeDataString(eventId) + "/dismissReminder";
+			g = w.GetAttribute("url") + O + "events/" + Uri.EscapeDataString(eventId) + "/dismissReminder";
 		}
 	}
 
 	/// <summary>FORWARDMAIL: forwards a message to recipients (ToRecipients, ';' between them) with a comment.</summary>
 	internal class GraphForwardMailProcedure : GraphJsonProcedure {
 		public override void gs() {
-			string messageId = w.nX("MessageId");
+			string messageId = w.GetAttribute("MessageId");
 			if (AL.IsNullOrEmpty(messageId)) {
 				throw GraphResources.K("500", "Column {0} is required", "MessageId");
 			}
 			List<object> recipients = new List<object>();
-			foreach (string address in AL.Split(w.nX("ToRecipients"), ";")) {
+			foreach (string address in AL.Split(w.GetAttribute("ToRecipients"), ";")) {
 				if (!AL.IsNullOrEmpty(address.Trim())) {
 					recipients.Add(new Dictionary<string, object> { { "emailAddress", new Dictionary<string, object> { { "address", address.Trim() } } } });
 				}
 			}
-			Dictionary<string, object> body = new Dictionary<string, object> { { "comment", w.nX("Comment") }, { "toRecipients", recipients } };
-			g = w.nX("url") + O + "messages/" + Uri.EscapeDataString(messageId) + "/forward";
+			Dictionary<string, object> body = new Dictionary<string, object> { { "comment", w.GetAttribute("Comment") }, { "toRecipients", recipients } };
+			g = w.GetAttribute("url") + O + "messages/" + Uri.EscapeDataString(messageId) + "/forward";
 			M = new JavaScriptSerializer().Serialize(body);
 		}
 	}
@@ -240,13 +240,13 @@ namespace ceo190K {
 	/// <summary>ADDATTACHMENTS: adds a file (FileName with LocalFile or ContentBytes) to a message (MessageId) or an event (EventId).</summary>
 	internal class GraphAddAttachmentsProcedure : GraphJsonProcedure {
 		public override void gs() {
-			string owner = !AL.IsNullOrEmpty(w.nX("MessageId")) ? "messages/" + Uri.EscapeDataString(w.nX("MessageId")) : !AL.IsNullOrEmpty(w.nX("EventId")) ? "events/" + Uri.EscapeDataString(w.nX("EventId")) : null;
+			string owner = !AL.IsNullOrEmpty(w.GetAttribute("MessageId")) ? "messages/" + Uri.EscapeDataString(w.GetAttribute("MessageId")) : !AL.IsNullOrEmpty(w.GetAttribute("EventId")) ? "events/" + Uri.EscapeDataString(w.GetAttribute("EventId")) : null;
 			if (owner == null) {
 				throw GraphResources.K("500", "Column {0} is required", "MessageId");
 			}
-			string content = !AL.IsNullOrEmpty(w.nX("LocalFile")) ? AL.ToBase64(AL.ReadAllBytes(AL.FileSource(dcy, w.nX("LocalFile")))) : w.nX("ContentBytes");
-			Dictionary<string, object> body = new Dictionary<string, object> { { "@odata.type", "#microsoft.graph.fileAttachment" }, { "name", AL.DefaultIfEmpty(w.nX("FileName"), Path.GetFileName(w.nX("LocalFile"))) }, { "contentBytes", content } };
-			g = w.nX("url") + O + owner + "/attachments";
+			string content = !AL.IsNullOrEmpty(w.GetAttribute("LocalFile")) ? AL.ToBase64(AL.ReadAllBytes(AL.FileSource(dcy, w.GetAttribute("LocalFile")))) : w.GetAttribute("ContentBytes");
+			Dictionary<string, object> body = new Dictionary<string, object> { { "@odata.type", "#microsoft.graph.fileAttachment" }, { "name", AL.DefaultIfEmpty(w.GetAttribute("FileName"), Path.GetFileName(w.GetAttribute("LocalFile"))) }, { "contentBytes", content } };
+			g = w.GetAttribute("url") + O + owner + "/attachments";
 			M = new JavaScriptSerializer().Serialize(body);
 		}
 	}
@@ -254,16 +254,16 @@ namespace ceo190K {
 	/// <summary>DOWNLOADATTACHMENTS: reads the attachments of a message or an event; with DownloadLocation each file is written there.</summary>
 	internal class GraphDownloadAttachmentsProcedure : GraphJsonProcedure {
 		public override void gs() {
-			string owner = !AL.IsNullOrEmpty(w.nX("MessageId")) ? "messages/" + Uri.EscapeDataString(w.nX("MessageId")) : !AL.IsNullOrEmpty(w.nX("EventId")) ? "events/" + Uri.EscapeDataString(w.nX("EventId")) : null;
+			string owner = !AL.IsNullOrEmpty(w.GetAttribute("MessageId")) ? "messages/" + Uri.EscapeDataString(w.GetAttribute("MessageId")) : !AL.IsNullOrEmpty(w.GetAttribute("EventId")) ? "events/" + Uri.EscapeDataString(w.GetAttribute("EventId")) : null;
 			if (owner == null) {
 				throw GraphResources.K("500", "Column {0} is required", "MessageId");
 			}
-			g = w.nX("url") + O + owner + "/attachments";
+			g = w.GetAttribute("url") + O + owner + "/attachments";
 			f = "GET";
 		}
 
 		public override void gJ() {
-			string folder = w.nX("DownloadLocation");
+			string folder = w.GetAttribute("DownloadLocation");
 			if (!AL.IsNullOrEmpty(folder)) {
 				Dictionary<string, object> answer = new JavaScriptSerializer().Deserialize<Dictionary<string, object>>(Q);
 				object value;

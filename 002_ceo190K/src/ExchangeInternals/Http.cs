@@ -171,8 +171,8 @@ namespace ceo190K {
 			}
 			List<string> messages = new List<string>();
 			List<string> codes = new List<string>();
-			for (int i = 1; i <= s.ns("messagepath"); i++) messages.Add(s.nX("messagepath#" + i));
-			for (int i = 1; i <= s.ns("codepath"); i++) codes.Add(s.nX("codepath#" + i));
+			for (int i = 1; i <= s.ns("messagepath"); i++) messages.Add(s.GetAttribute("messagepath#" + i));
+			for (int i = 1; i <= s.ns("codepath"); i++) codes.Add(s.GetAttribute("codepath#" + i));
 			string message = ResponseErrors.l(text, responseContentType.ToLower().Contains("json") ? "JSON" : "XML", "", "", AL.JoinPaths(messages.ToArray()), AL.JoinPaths(codes.ToArray()), null);
 			return AL.IsNullOrEmpty(message) ? text : message;
 		}
@@ -261,7 +261,7 @@ namespace ceo190K {
 
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(settings.url);
 			request.Method = method;
-			int timeout = AL.ParseInt(settings.settings.nX("timeout"), 60);
+			int timeout = AL.ParseInt(settings.settings.GetAttribute("timeout"), 60);
 			if (timeout > 0) {
 				request.Timeout = timeout * 1000;
 				request.ReadWriteTimeout = timeout * 1000;
@@ -279,8 +279,8 @@ namespace ceo190K {
 			}
 			// Custom headers of the input (header:name#, header:value#).
 			for (int i = 1; i <= settings.settings.ns("header:name"); i++) {
-				if (!AL.IsNullOrEmpty(settings.settings.nX("header:name#" + i)) && !WebHeaderCollection.IsRestricted(settings.settings.nX("header:name#" + i))) {
-					request.Headers[settings.settings.nX("header:name#" + i)] = settings.settings.nX("header:value#" + i);
+				if (!AL.IsNullOrEmpty(settings.settings.GetAttribute("header:name#" + i)) && !WebHeaderCollection.IsRestricted(settings.settings.GetAttribute("header:name#" + i))) {
+					request.Headers[settings.settings.GetAttribute("header:name#" + i)] = settings.settings.GetAttribute("header:value#" + i);
 				}
 			}
 			if (!AL.IsNullOrEmpty(settings.connectionId)) {
@@ -306,7 +306,7 @@ namespace ceo190K {
 		/// </summary>
 		private void Record(string method, byte[] payload, string response) {
 			string value;
-			string logfile = settings.settings.nX("logfile");
+			string logfile = settings.settings.GetAttribute("logfile");
 			if (!AL.IsNullOrEmpty(logfile) && settings.config.TryGetValue("TransferredRequest", out value) && AL.EqualsIgnoreCase(value, "On")) {
 				File.AppendAllText(logfile, method + " " + settings.url + Environment.NewLine
 					+ (payload == null ? "" : Encoding.UTF8.GetString(payload) + Environment.NewLine)
@@ -330,16 +330,16 @@ namespace ceo190K {
 		/// <summary>Applies the authscheme of the settings: BASIC, DIGEST, NTLM, NEGOTIATE, OAUTH or NONE.</summary>
 		private void Authenticate(HttpWebRequest request) {
 			OperationItem s = settings.settings;
-			string scheme = AL.DefaultIfEmpty(s.nX("authscheme"), "BASIC").ToUpperInvariant();
+			string scheme = AL.DefaultIfEmpty(s.GetAttribute("authscheme"), "BASIC").ToUpperInvariant();
 			if (!AL.IsNullOrEmpty(settings.authorization)) {
 				request.Headers[HttpRequestHeader.Authorization] = settings.authorization;
 				return;
 			}
-			string user = s.nX("user");
+			string user = s.GetAttribute("user");
 			if (scheme == "NONE" || scheme == "OAUTH" || AL.IsNullOrEmpty(user)) {
 				return;
 			}
-			string password = s.nX("password");
+			string password = s.GetAttribute("password");
 			if (scheme == "BASIC") {
 				request.Headers[HttpRequestHeader.Authorization] = "Basic " + Convert.ToBase64String(Encoding.UTF8.GetBytes(user + ":" + password));
 				return;
@@ -362,7 +362,7 @@ namespace ceo190K {
 		/// </summary>
 		private void Certificate(HttpWebRequest request) {
 			OperationItem s = settings.settings;
-			string expected = AL.DefaultIfEmpty(s.nX("sslcert"), s.nX("sslservercert")).Trim();
+			string expected = AL.DefaultIfEmpty(s.GetAttribute("sslcert"), s.GetAttribute("sslservercert")).Trim();
 			if (AL.IsNullOrEmpty(expected)) {
 				return;
 			}
@@ -385,13 +385,13 @@ namespace ceo190K {
 
 		private void Proxy(HttpWebRequest request) {
 			OperationItem s = settings.settings;
-			string server = s.nX("proxy_server");
+			string server = s.GetAttribute("proxy_server");
 			if (AL.IsNullOrEmpty(server)) {
 				return;
 			}
-			WebProxy proxy = new WebProxy(server, AL.ParseInt(s.nX("proxy_port"), 80));
-			if (!AL.IsNullOrEmpty(s.nX("proxy_user"))) {
-				proxy.Credentials = new NetworkCredential(s.nX("proxy_user"), s.nX("proxy_password"));
+			WebProxy proxy = new WebProxy(server, AL.ParseInt(s.GetAttribute("proxy_port"), 80));
+			if (!AL.IsNullOrEmpty(s.GetAttribute("proxy_user"))) {
+				proxy.Credentials = new NetworkCredential(s.GetAttribute("proxy_user"), s.GetAttribute("proxy_password"));
 			}
 			request.Proxy = proxy;
 		}

@@ -16,7 +16,7 @@ namespace ceo190K {
 		private ObjectList row = null;
 
 		/// <summary>The value of an attribute, or "" when it is not there (in a positional item, the value at the name's place).</summary>
-		public string nX(string name) {
+		public string GetAttribute(string name) {
 			string value;
 			if (name != null && values.TryGetValue(name, out value)) {
 				return value;
@@ -79,7 +79,7 @@ namespace ceo190K {
 		/// <summary>Copies every attribute of another item (replacing those of the same name).</summary>
 		public void nR(OperationItem other) {
 			foreach (string name in other.nO()) {
-				yc(name, other.nX(name));
+				yc(name, other.GetAttribute(name));
 			}
 		}
 
@@ -148,7 +148,7 @@ namespace ceo190K {
 		}
 
 		public string nU(string name) {
-			return input.nX(name);
+			return input.GetAttribute(name);
 		}
 		public int ni(string name) {
 			return input.ns(name);
@@ -162,7 +162,7 @@ namespace ceo190K {
 			objects[name] = value;
 		}
 		public string Un(string name, int index) {
-			return input.nX(name + "#" + (index + 1));
+			return input.GetAttribute(name + "#" + (index + 1));
 		}
 		public OperationItem qa() {
 			return input;
@@ -221,7 +221,7 @@ namespace ceo190K {
 		public void Ud(IOperation operation, OperationItem operationInput) {
 			foreach (OperationItem item in Ug(operation, operationInput)) {
 				foreach (string name in item.nO()) {
-					Ul(name, item.nX(name));
+					Ul(name, item.GetAttribute(name));
 				}
 				qP();
 			}
@@ -240,7 +240,7 @@ namespace ceo190K {
 		/// <summary>An item holding the values a view shows (readOnly is kept by the caller's contract).</summary>
 		public PublishedItem(ItemView view, bool readOnly) {
 			foreach (string name in view.Item.nO()) {
-				yc(name, view.Item.nX(name));
+				yc(name, view.Item.GetAttribute(name));
 			}
 		}
 
@@ -272,7 +272,7 @@ namespace ceo190K {
 			get { return item; }
 		}
 		public string Q(string name) {
-			return item.nX(name);
+			return item.GetAttribute(name);
 		}
 		public void yc(string name, string value) {
 			item.yc(name, value);
@@ -293,10 +293,10 @@ namespace ceo190K {
 			}
 			int count = item.ns(pattern);
 			if (count == 0 && item.Has(pattern)) {
-				found.Add(item.nX(pattern));
+				found.Add(item.GetAttribute(pattern));
 			}
 			for (int i = 1; i <= count; i++) {
-				found.Add(item.nX(pattern + "#" + i));
+				found.Add(item.GetAttribute(pattern + "#" + i));
 			}
 			return found;
 		}

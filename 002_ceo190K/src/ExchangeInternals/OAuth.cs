@@ -24,7 +24,7 @@ namespace ceo190K {
 		internal static void z(IDataConnection connection, OperationItem outputs, string defaultClientId, string defaultClientSecret, string defaultCallbackUrl) {
 			outputs.yc("client_id", AL.DefaultIfEmpty(connection.GetConnectionProperty("OAuthClientId"), defaultClientId ?? ""));
 			outputs.yc("client_secret", AL.DefaultIfEmpty(connection.GetConnectionProperty("OAuthClientSecret"), defaultClientSecret ?? ""));
-			if (AL.IsNullOrEmpty(outputs.nX("callbackurl")) && !AL.IsNullOrEmpty(defaultCallbackUrl)) {
+			if (AL.IsNullOrEmpty(outputs.GetAttribute("callbackurl")) && !AL.IsNullOrEmpty(defaultCallbackUrl)) {
 				outputs.yc("callbackurl", defaultCallbackUrl);
 			}
 		}
@@ -37,18 +37,18 @@ namespace ceo190K {
 	internal class OAuthAuthorizationUrlOperation : IOperation {
 		public void R(OperationContext context) {
 			OperationItem input = context.qa();
-			string url = input.nX("OAuthAuthorizationUrl");
+			string url = input.GetAttribute("OAuthAuthorizationUrl");
 			if (AL.IsNullOrEmpty(url)) {
 				throw OAuthErrors.E("GetOAuthAuthorizationURL", "The OAuthAuthorizationUrl must be specified.");
 			}
 			StringBuilder query = new StringBuilder();
-			Append(query, "client_id", input.nX("client_id"));
-			Append(query, "redirect_uri", input.nX("callbackurl"));
+			Append(query, "client_id", input.GetAttribute("client_id"));
+			Append(query, "redirect_uri", input.GetAttribute("callbackurl"));
 			Append(query, "response_type", "code");
 			foreach (string name in input.nJ("oauthparam:*")) {
-				Append(query, name.Substring("oauthparam:".Length), input.nX(name));
+				Append(query, name.Substring("oauthparam:".Length), input.GetAttribute(name));
 			}
-			Append(query, "state", input.nX("State"));
+			Append(query, "state", input.GetAttribute("State"));
 			context.Ul("URL", url + (url.IndexOf('?') < 0 ? "?" : "&") + query);
 			context.qP();
 		}
@@ -76,35 +76,35 @@ namespace ceo190K {
 	internal class OAuthAccessTokenOperation : IOperation {
 		public void R(OperationContext context) {
 			OperationItem input = context.qa();
-			string grant = AL.DefaultIfEmpty(input.nX("granttype"), "CODE").ToUpperInvariant();
+			string grant = AL.DefaultIfEmpty(input.GetAttribute("granttype"), "CODE").ToUpperInvariant();
 			StringBuilder body = new StringBuilder();
 			switch (grant) {
 				case "REFRESH":
 					OAuthAuthorizationUrlOperation.Append(body, "grant_type", "refresh_token");
-					OAuthAuthorizationUrlOperation.Append(body, "refresh_token", AL.DefaultIfEmpty(input.nX("OAuthRefreshToken"), input.nX("AuthToken")));
+					OAuthAuthorizationUrlOperation.Append(body, "refresh_token", AL.DefaultIfEmpty(input.GetAttribute("OAuthRefreshToken"), input.GetAttribute("AuthToken")));
 					break;
 				case "CLIENT":
 					OAuthAuthorizationUrlOperation.Append(body, "grant_type", "client_credentials");
 					break;
 				case "PASSWORD":
 					OAuthAuthorizationUrlOperation.Append(body, "grant_type", "password");
-					OAuthAuthorizationUrlOperation.Append(body, "username", input.nX("user"));
-					OAuthAuthorizationUrlOperation.Append(body, "password", input.nX("password"));
+					OAuthAuthorizationUrlOperation.Append(body, "username", input.GetAttribute("user"));
+					OAuthAuthorizationUrlOperation.Append(body, "password", input.GetAttribute("password"));
 					break;
 				default:
 					OAuthAuthorizationUrlOperation.Append(body, "grant_type", "authorization_code");
-					OAuthAuthorizationUrlOperation.Append(body, "code", input.nX("verifier"));
-					OAuthAuthorizationUrlOperation.Append(body, "redirect_uri", input.nX("callbackurl"));
+					OAuthAuthorizationUrlOperation.Append(body, "code", input.GetAttribute("verifier"));
+					OAuthAuthorizationUrlOperation.Append(body, "redirect_uri", input.GetAttribute("callbackurl"));
 					break;
 			}
-			OAuthAuthorizationUrlOperation.Append(body, "client_id", input.nX("client_id"));
-			OAuthAuthorizationUrlOperation.Append(body, "client_secret", input.nX("client_secret"));
+			OAuthAuthorizationUrlOperation.Append(body, "client_id", input.GetAttribute("client_id"));
+			OAuthAuthorizationUrlOperation.Append(body, "client_secret", input.GetAttribute("client_secret"));
 			foreach (string name in input.nJ("oauthparam:*")) {
-				OAuthAuthorizationUrlOperation.Append(body, name.Substring("oauthparam:".Length), input.nX(name));
+				OAuthAuthorizationUrlOperation.Append(body, name.Substring("oauthparam:".Length), input.GetAttribute(name));
 			}
 
 			HttpRequestSettings settings = new HttpRequestSettings(input);
-			settings.lM(input.nX("OAuthAccessTokenUrl"));
+			settings.lM(input.GetAttribute("OAuthAccessTokenUrl"));
 			settings.xi("application/x-www-form-urlencoded");
 			settings.u("application/json");
 			HttpExchange request = new HttpExchange(settings);

@@ -171,20 +171,20 @@ namespace ceo190K {
 		}
 
 		public static void I(OperationItem input) {
-			if (!AL.IsNullOrEmpty(input.nX("oauthaccesstoken"))) {
+			if (!AL.IsNullOrEmpty(input.GetAttribute("oauthaccesstoken"))) {
 				return;
 			}
-			if (!AL.IsNullOrEmpty(input.nX("OAuthRefreshToken")) && !AL.IsNullOrEmpty(input.nX("OAuthAccessTokenUrl"))) {
+			if (!AL.IsNullOrEmpty(input.GetAttribute("OAuthRefreshToken")) && !AL.IsNullOrEmpty(input.GetAttribute("OAuthAccessTokenUrl"))) {
 				OperationItem grant = new OperationItem();
 				AL.CopyAttributes(input, grant, true);
 				grant.yc("granttype", "REFRESH");
-				grant.yc("client_id", input.nX("OAuthClientId"));
-				grant.yc("client_secret", input.nX("OAuthClientSecret"));
+				grant.yc("client_id", input.GetAttribute("OAuthClientId"));
+				grant.yc("client_secret", input.GetAttribute("OAuthClientSecret"));
 				OperationContext context = new OperationContext(grant);
 				new OAuthAccessTokenOperation().R(context);
 				OperationItem[] token = context.Published();
 				if (token.Length > 0) {
-					input.yc("oauthaccesstoken", token[0].nX("OAuthAccessToken"));
+					input.yc("oauthaccesstoken", token[0].GetAttribute("OAuthAccessToken"));
 				}
 			}
 		}

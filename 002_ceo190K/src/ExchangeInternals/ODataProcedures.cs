@@ -23,7 +23,7 @@ namespace ceo190K {
 			allowResourceUrl = ddd.eP("AllowResourceUrl", allowResourceUrl);
 			w.yh("allowresourceurl", allowResourceUrl.ToString());
 			useSimpleNames = ddd.eP("UseSimpleNames", false);
-			entityBaseUrl = w.nX("url");
+			entityBaseUrl = w.GetAttribute("url");
 			if (!AL.IsNullOrEmpty(entityBaseUrl) && !entityBaseUrl.EndsWith("/")) {
 				entityBaseUrl += "/";
 			}
@@ -41,23 +41,23 @@ namespace ceo190K {
 
 		public virtual void Ut(OperationItem row) {
 			string dataFormat = ddd.GetConnectionProperty("DataFormat");
-			if (AL.IsNullOrEmpty(contentType) && !AL.IsNullOrEmpty(row.nX("contenttype")) && (AL.IsNullOrEmpty(dataFormat) || AL.EqualsIgnoreCase(dataFormat, "AUTO"))) {
-				contentType = row.nX("contenttype");
+			if (AL.IsNullOrEmpty(contentType) && !AL.IsNullOrEmpty(row.GetAttribute("contenttype")) && (AL.IsNullOrEmpty(dataFormat) || AL.EqualsIgnoreCase(dataFormat, "AUTO"))) {
+				contentType = row.GetAttribute("contenttype");
 			}
-			string kind = row.nX("kind");
-			string name = row.nX("name");
-			string title = AL.DefaultIfEmpty(row.nX("title"), name);
+			string kind = row.GetAttribute("kind");
+			string name = row.GetAttribute("name");
+			string title = AL.DefaultIfEmpty(row.GetAttribute("title"), name);
 			if (!seenNames.Contains(title) && !AL.IsNullOrEmpty(kind) && (kind.Equals("EntitySet") || kind.Equals("Singleton"))) {
 				dcy.Ul("TableName", bL(useSimpleNames ? AL.LastNamePart(title) : title));
 				dcy.Ul("other:TableRealName", name);
-				string href = row.nX("href");
+				string href = row.GetAttribute("href");
 				if (AL.IsNullOrEmpty(href)) {
 					href = entityBaseUrl + AL.EscapeUrl(name);
 				}
 				dcy.Ul("other:TableHref", href);
 				dcy.Ul("other:TableKind", kind);
 				dcy.Ul("other:ContentType", contentType);
-				if (allowResourceUrl && !AL.IsNullOrEmpty(row.nX("href")) && AL.DefaultIfEmpty(ddd.GetConnectionProperty("Url"), "").Contains(row.nX("href"))) {
+				if (allowResourceUrl && !AL.IsNullOrEmpty(row.GetAttribute("href")) && AL.DefaultIfEmpty(ddd.GetConnectionProperty("Url"), "").Contains(row.GetAttribute("href"))) {
 					dcy.Ul("other:IsResourceURL", "true");
 					dcy.Ul("Description", "The ResourceUrl table.");
 				} else {
@@ -66,11 +66,11 @@ namespace ceo190K {
 				seenNames.Add(name);
 				dcy.qP();
 			}
-			if (!AL.IsNullOrEmpty(row.nX("_odataserviceurl"))) {
-				ddd.SetConnectionProperty("_odataserviceurl", row.nX("_odataserviceurl"));
+			if (!AL.IsNullOrEmpty(row.GetAttribute("_odataserviceurl"))) {
+				ddd.SetConnectionProperty("_odataserviceurl", row.GetAttribute("_odataserviceurl"));
 			}
-			if (!AL.IsNullOrEmpty(row.nX("_odatatablefeeddata"))) {
-				ddd.SetConnectionProperty("_odatatablefeeddata", row.nX("_odatatablefeeddata"));
+			if (!AL.IsNullOrEmpty(row.GetAttribute("_odatatablefeeddata"))) {
+				ddd.SetConnectionProperty("_odatatablefeeddata", row.GetAttribute("_odatatablefeeddata"));
 			}
 			S(ddl, ddd, row);
 		}

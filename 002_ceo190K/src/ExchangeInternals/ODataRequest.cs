@@ -99,7 +99,7 @@ namespace ceo190K {
 			TextBuilder builder = new TextBuilder();
 			string href = table.GetExtraInfo("other:TableHref");
 			if (dda && !ignoreId && row != null) {
-				return row.nX("id");
+				return row.GetAttribute("id");
 			}
 			List<string[]> keys = new List<string[]>();
 			if (columns != null) {
@@ -107,14 +107,14 @@ namespace ceo190K {
 					ODataColumn column = columns.Get((string)key);
 					if (!column.IsKey) continue;
 					string name = AL.DefaultIfEmpty(column.f, column.A);
-					string literal = row == null ? value : AL.DefaultIfEmpty(row.nX(column.f), row.nX(column.A));
+					string literal = row == null ? value : AL.DefaultIfEmpty(row.GetAttribute(column.f), row.GetAttribute(column.A));
 					keys.Add(new string[] { name, AL.DefaultIfEmpty(column.h, Q(column.dgd)), literal });
 				}
 			} else if (row != null) {
 				foreach (ColumnInfo column in QueryHelpers.GetColumns(dcy, table.GetCatalogName(), table.GetSchemaName(), table.GetTableName())) {
 					if (!AL.ParseBool(column.GetExtraInfo("other:internalkey"), false)) continue;
 					string name = AL.DefaultIfEmpty(column.GetExtraInfo("other:internalcolumnname"), column.GetColumnName());
-					keys.Add(new string[] { name, AL.DefaultIfEmpty(column.GetExtraInfo("other:internaldatatype"), j(column.GetDataType())), row.nX(name) });
+					keys.Add(new string[] { name, AL.DefaultIfEmpty(column.GetExtraInfo("other:internaldatatype"), j(column.GetDataType())), row.GetAttribute(name) });
 				}
 			}
 			foreach (string[] key in keys) {
@@ -142,7 +142,7 @@ namespace ceo190K {
 				output.nz((ObjectList)row.nt());
 			} else {
 				foreach (string name in row.nO()) {
-					output.yc(name, row.nX(name));
+					output.yc(name, row.GetAttribute(name));
 				}
 			}
 			OrderedNameMap places = (OrderedNameMap)output.nc();
@@ -172,7 +172,7 @@ namespace ceo190K {
 				}
 			}
 			foreach (string name in dateTimeColumns) {
-				string text = output.nX(name);
+				string text = output.GetAttribute(name);
 				if (!AL.IsNullOrEmpty(text) && places != null && places.ContainsKey(name)) {
 					DateTime date = DateTime.Parse(text, CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal | DateTimeStyles.AssumeUniversal);
 					TimeZoneInfo zone = TimeZoneInfo.FindSystemTimeZoneById(ddg);
@@ -260,20 +260,20 @@ namespace ceo190K {
 			TextBuilder query = new TextBuilder();
 			string url = "";
 			for (int r = 1; r <= response.ns("responseheader:name"); r++) {
-				string responseValue = response.nX("responseheader:value#" + r);
+				string responseValue = response.GetAttribute("responseheader:value#" + r);
 				for (int h = 1; h <= request.ns("odata:header_name"); h++) {
-					if (!StringHelpers.EqualsIgnoreCase(responseValue, request.nX("odata:header_name#" + h))) continue;
-					string headerValue = request.nX("odata:header_value#" + h);
+					if (!StringHelpers.EqualsIgnoreCase(responseValue, request.GetAttribute("odata:header_name#" + h))) continue;
+					string headerValue = request.GetAttribute("odata:header_value#" + h);
 					if (AL.IsNullOrEmpty(headerValue)) {
 						query.SetLength(0);
 						break;
 					}
-					query.Append(query.Length() > 0 ? "&" : "").Append(response.nX("responseheader:name#" + r)).Append("=").Append(AL.EscapeUrl(headerValue));
+					query.Append(query.Length() > 0 ? "&" : "").Append(response.GetAttribute("responseheader:name#" + r)).Append("=").Append(AL.EscapeUrl(headerValue));
 				}
 			}
 			if (query.Length() > 0) {
-				url = request.nX("fullurl");
-				string first = response.nX("responseheader:name#1");
+				url = request.GetAttribute("fullurl");
+				string first = response.GetAttribute("responseheader:name#1");
 				if (url.Contains(first)) url = StringHelpers.Substring(url, 0, url.IndexOf(first));
 				if (!url.EndsWith("?") && !url.EndsWith("&")) url += url.Contains("?") ? "&" : "?";
 				url += query.ToString();
@@ -287,8 +287,8 @@ namespace ceo190K {
 				return;
 			}
 			for (int index = 1; index <= response.ns("odata:header_name"); index++) {
-				string name = response.nX("odata:header_name#" + index);
-				string value = response.nX("odata:header_value#" + index);
+				string name = response.GetAttribute("odata:header_name#" + index);
+				string value = response.GetAttribute("odata:header_value#" + index);
 				if (AL.IsNullOrEmpty(connection.GetConnectionProperty("_sapcsrftoken")) && StringHelpers.EqualsIgnoreCase(name, "X-CSRF-Token")) {
 					connection.SetConnectionProperty("_sapcsrftoken", value);
 				} else if (AL.IsNullOrEmpty(connection.GetConnectionProperty("_sapcookie")) && StringHelpers.EqualsIgnoreCase(name, "cookies")) {

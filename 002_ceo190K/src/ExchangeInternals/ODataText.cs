@@ -251,11 +251,11 @@ namespace ceo190K {
 		/// <summary>The OAuth settings of an input item.</summary>
 		public static OAuthRequestSettings jk(OperationItem settings) {
 			OAuthRequestSettings oauth = new OAuthRequestSettings();
-			oauth.version = AL.DefaultIfEmpty(settings.nX("oauthversion"), AL.DefaultIfEmpty(settings.nX("version"), "2.0"));
-			oauth.token = AL.DefaultIfEmpty(settings.nX("oauthaccesstoken"), settings.nX("token"));
-			oauth.tokenSecret = AL.DefaultIfEmpty(settings.nX("oauthaccesstokensecret"), settings.nX("tokensecret"));
-			oauth.clientId = AL.DefaultIfEmpty(settings.nX("oauthclientid"), settings.nX("client_id"));
-			oauth.clientSecret = AL.DefaultIfEmpty(settings.nX("oauthclientsecret"), settings.nX("client_secret"));
+			oauth.version = AL.DefaultIfEmpty(settings.GetAttribute("oauthversion"), AL.DefaultIfEmpty(settings.GetAttribute("version"), "2.0"));
+			oauth.token = AL.DefaultIfEmpty(settings.GetAttribute("oauthaccesstoken"), settings.GetAttribute("token"));
+			oauth.tokenSecret = AL.DefaultIfEmpty(settings.GetAttribute("oauthaccesstokensecret"), settings.GetAttribute("tokensecret"));
+			oauth.clientId = AL.DefaultIfEmpty(settings.GetAttribute("oauthclientid"), settings.GetAttribute("client_id"));
+			oauth.clientSecret = AL.DefaultIfEmpty(settings.GetAttribute("oauthclientsecret"), settings.GetAttribute("client_secret"));
 			return oauth;
 		}
 
@@ -282,8 +282,8 @@ namespace ceo190K {
 	/// </summary>
 	internal static class OAuthSigner {
 		public static void I(OperationItem settings) {
-			if (AL.IsNullOrEmpty(settings.nX("oauthaccesstoken")) && !AL.IsNullOrEmpty(settings.nX("token"))) {
-				settings.yc("oauthaccesstoken", settings.nX("token"));
+			if (AL.IsNullOrEmpty(settings.GetAttribute("oauthaccesstoken")) && !AL.IsNullOrEmpty(settings.GetAttribute("token"))) {
+				settings.yc("oauthaccesstoken", settings.GetAttribute("token"));
 			}
 		}
 

@@ -52,8 +52,8 @@ namespace ceo190K {
 		}
 
 		public void Ut(OperationItem result) {
-			if (!AL.IsNullOrEmpty(result.nX("ItemId"))) context.Ul("ItemId", result.nX("ItemId"));
-			if (!AL.IsNullOrEmpty(result.nX("ChangeKey"))) context.Ul("ChangeKey", result.nX("ChangeKey"));
+			if (!AL.IsNullOrEmpty(result.GetAttribute("ItemId"))) context.Ul("ItemId", result.GetAttribute("ItemId"));
+			if (!AL.IsNullOrEmpty(result.GetAttribute("ChangeKey"))) context.Ul("ChangeKey", result.GetAttribute("ChangeKey"));
 			context.Ul("@affectedrows", "1");
 			context.qP();
 		}

@@ -250,8 +250,8 @@ namespace ceo190K {
 		/// <summary>Copies every attribute of one item into another; overwrite replaces values already there.</summary>
 		public static void CopyAttributes(OperationItem source, OperationItem target, bool overwrite) {
 			foreach (string name in source.nO()) {
-				if (overwrite || IsNullOrEmpty(target.nX(name))) {
-					target.yc(name, source.nX(name));
+				if (overwrite || IsNullOrEmpty(target.GetAttribute(name))) {
+					target.yc(name, source.GetAttribute(name));
 				}
 			}
 		}

@@ -80,7 +80,7 @@ namespace ceo190K {
 		public void I() {
 			foreach (OperationItem row in rows) {
 				foreach (string name in row.nO()) {
-					context.Ul(name, row.nX(name));
+					context.Ul(name, row.GetAttribute(name));
 				}
 				context.qP();
 			}
@@ -157,7 +157,7 @@ namespace ceo190K {
 					}
 					else if (allOccurrences) {
 						if (count == 2) {
-							item.yc(name + "#1", item.nX(name));
+							item.yc(name + "#1", item.GetAttribute(name));
 						}
 						item.yc(name + "#" + count, childElement.InnerText);
 					}

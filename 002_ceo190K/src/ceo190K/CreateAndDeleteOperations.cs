@@ -84,7 +84,7 @@ namespace ceo190K {
 						output.P( mappings, "/Envelope/Body/CreateFolderResponse/ResponseMessages/CreateFolderResponseMessage", false );
 						output.m( response );
 						records = output.Y();
-						throw new OperationException( "ExchangeError [" + records.Get( 0 ).nX( "ResponseCode" ) + "]", records.Get( 0 ).nX( "MessageText" ) );
+						throw new OperationException( "ExchangeError [" + records.Get( 0 ).GetAttribute( "ResponseCode" ) + "]", records.Get( 0 ).GetAttribute( "MessageText" ) );
 					}
 					string pathTemplate = "/Envelope/Body/CreateFolderResponse/ResponseMessages/CreateFolderResponseMessage/Folders/{0}/FolderId";
 					values = new string[ 1 ] {
@@ -109,7 +109,7 @@ namespace ceo190K {
 						output.P( mappings, "/Envelope/Body/Fault", false );
 						output.m( response );
 						records = output.Y();
-						error = new OperationException( "ExchangeError [" + records.Get( 0 ).nX( "ResponseCode" ) + "]", records.Get( 0 ).nX( "MessageText" ) );
+						error = new OperationException( "ExchangeError [" + records.Get( 0 ).GetAttribute( "ResponseCode" ) + "]", records.Get( 0 ).GetAttribute( "MessageText" ) );
 					}
 					throw new WrappedOperationException( error );
 				}
@@ -297,7 +297,7 @@ namespace ceo190K {
 						output.P( mappings, "/Envelope/Body/CreateItemResponse/ResponseMessages/CreateItemResponseMessage", false );
 						output.m( response );
 						records = output.Y();
-						throw new OperationException( "ExchangeError [" + records.Get( 0 ).nX( "ResponseCode" ) + "]", records.Get( 0 ).nX( "MessageText" ) );
+						throw new OperationException( "ExchangeError [" + records.Get( 0 ).GetAttribute( "ResponseCode" ) + "]", records.Get( 0 ).GetAttribute( "MessageText" ) );
 					}
 					string pathTemplate = "/Envelope/Body/CreateItemResponse/ResponseMessages/CreateItemResponseMessage/Items/{0}/ItemId";
 					// The created item is looked up under the element name N gives for the folder,
@@ -320,7 +320,7 @@ namespace ceo190K {
 						output.P( mappings, "/Envelope/Body/Fault", false );
 						output.m( response );
 						records = output.Y();
-						error = new OperationException( "ExchangeError [" + records.Get( 0 ).nX( "ResponseCode" ) + "]", records.Get( 0 ).nX( "MessageText" ) );
+						error = new OperationException( "ExchangeError [" + records.Get( 0 ).GetAttribute( "ResponseCode" ) + "]", records.Get( 0 ).GetAttribute( "MessageText" ) );
 					}
 					throw new WrappedOperationException( error );
 				}
@@ -536,7 +536,7 @@ namespace ceo190K {
 						output.P( mappings, "/Envelope/Body/DeleteFolderResponse/ResponseMessages/DeleteFolderResponseMessage", false );
 						output.m( response );
 						records = output.Y();
-						throw new OperationException( "ExchangeError [" + records.Get( 0 ).nX( "ResponseCode" ) + "]", records.Get( 0 ).nX( "MessageText" ) );
+						throw new OperationException( "ExchangeError [" + records.Get( 0 ).GetAttribute( "ResponseCode" ) + "]", records.Get( 0 ).GetAttribute( "MessageText" ) );
 					}
 					// On success, the response class and response code attributes are returned as
 					// the result row.
@@ -554,7 +554,7 @@ namespace ceo190K {
 						output.P( mappings, "/Envelope/Body/Fault", false );
 						output.m( response );
 						records = output.Y();
-						error = new OperationException( "ExchangeError [" + records.Get( 0 ).nX( "ResponseCode" ) + "]", records.Get( 0 ).nX( "MessageText" ) );
+						error = new OperationException( "ExchangeError [" + records.Get( 0 ).GetAttribute( "ResponseCode" ) + "]", records.Get( 0 ).GetAttribute( "MessageText" ) );
 					}
 					throw new WrappedOperationException( error );
 				}

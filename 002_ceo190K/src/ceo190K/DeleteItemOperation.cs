@@ -59,7 +59,7 @@ namespace ceo190K {
                         parser.P(mappings, "/Envelope/Body/DeleteItemResponse/ResponseMessages/DeleteItemResponseMessage", false);
                         parser.m(response);
                         SimpleList<OperationItem> errors = parser.Y();
-                        throw new OperationException("ExchangeError [" + errors.Get(0).nX("ResponseCode") + "]", errors.Get(0).nX("MessageText"));
+                        throw new OperationException("ExchangeError [" + errors.Get(0).GetAttribute("ResponseCode") + "]", errors.Get(0).GetAttribute("MessageText"));
                     }
                     // On success the result is taken from the attributes of the response message,
                     // which produces a single row.
@@ -79,7 +79,7 @@ namespace ceo190K {
                         parser.P(mappings, "/Envelope/Body/Fault", false);
                         parser.m(response);
                         SimpleList<OperationItem> faults = parser.Y();
-                        ex = new OperationException("ExchangeError [" + faults.Get(0).nX("ResponseCode") + "]", faults.Get(0).nX("MessageText"));
+                        ex = new OperationException("ExchangeError [" + faults.Get(0).GetAttribute("ResponseCode") + "]", faults.Get(0).GetAttribute("MessageText"));
                     }
                     throw new WrappedOperationException(ex);
                 }

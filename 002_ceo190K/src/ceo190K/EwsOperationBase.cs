@@ -24,9 +24,9 @@ namespace ceo190K
         {
             OperationItem webDataBaseProperties = O.qa();
             this.m = new HttpRequestSettings(webDataBaseProperties);
-            if (AL.EqualsIgnoreCase(webDataBaseProperties.nX("AuthScheme"), "OAuth") && !AL.IsNullOrEmpty(webDataBaseProperties.nX("token")))
+            if (AL.EqualsIgnoreCase(webDataBaseProperties.GetAttribute("AuthScheme"), "OAuth") && !AL.IsNullOrEmpty(webDataBaseProperties.GetAttribute("token")))
             {
-                this.m.xS("Bearer " + webDataBaseProperties.nX("token"));
+                this.m.xS("Bearer " + webDataBaseProperties.GetAttribute("token"));
             }
 
             this.m.xf(this.GetConnectionId(this.O));

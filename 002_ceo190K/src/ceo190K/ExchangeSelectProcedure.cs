@@ -73,7 +73,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     includeContent=AL.ParseBool(y.GetConnectionProperty("IncludeContent"),false) && !StringHelpers.EqualsIgnoreCase(base.c,"Folders") && !StringHelpers.EqualsIgnoreCase(base.c,"Calendar_OptionalAttendees") && !StringHelpers.EqualsIgnoreCase(base.c,"Calendar_RequiredAttendees");
     
     //people seem to think that you cannot retrieve a folder or contact if you use get object - so we have to work this out.
-    useCalendarView=AL.ParseBool(r.nX("UseCalendarView"),false);
+    useCalendarView=AL.ParseBool(r.GetAttribute("UseCalendarView"),false);
 
     // The calendar view fixes its own range, so any WHERE-derived filter is dropped here.
     if(useCalendarView){
@@ -579,8 +579,8 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     request.yh("select", "itemid");
 		OperationItem[] results=context.Ug(new FindItemOperation(),request);
     
-    totalItemsInView=AL.ToInt(results[0].nX("totalitemsinview"));
-    includesLastItemInRange=AL.ParseBool(results[0].nX("includeslastiteminrange"),true);
+    totalItemsInView=AL.ToInt(results[0].GetAttribute("totalitemsinview"));
+    includesLastItemInRange=AL.ParseBool(results[0].GetAttribute("includeslastiteminrange"),true);
     
     TextBuilder ids=new TextBuilder();
     string idColumn="itemid@id";
@@ -600,10 +600,10 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
          }
       }
       foreach(OperationItem result in results){
-        if(AL.IsNullOrEmpty(result.nX(idColumn)) || (limited && remaining--<=0)){
+        if(AL.IsNullOrEmpty(result.GetAttribute(idColumn)) || (limited && remaining--<=0)){
           continue;
         }
-        ids.Append(result.nX(idColumn)).Append(",");
+        ids.Append(result.GetAttribute(idColumn)).Append(",");
       }
       // The trailing comma is removed from the joined id list, for example "a,b,".
       if(ids.Length()>0 && ids.CharAt(ids.Length()-1)==','){
@@ -678,7 +678,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 		if(result.nJ("*:*_recurrence_interval").Length>0){
 			string name=result.nJ("*:*_interval")[0];
 			if(!AL.IsNullOrEmpty(name)){
-				result.yh("ews:Recurrence_Interval",result.nX(name));
+				result.yh("ews:Recurrence_Interval",result.GetAttribute(name));
 				// The type name is the element name with the 4-character prefix and the
 				// 20-character "_recurrence_interval" suffix removed.
 				result.yh("ews:Recurrence_Type",StringHelpers.Substring(name, 4, name.Length-20));
@@ -688,7 +688,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 		if(result.nJ("*:*_recurrence_startdate").Length>0){
 			string name=result.nJ("*:*_recurrence_startdate")[0];
 			if(!AL.IsNullOrEmpty(name)){
-				result.yh("ews:Recurrence_StartDate",result.nX(name));
+				result.yh("ews:Recurrence_StartDate",result.GetAttribute(name));
 				// This uses the same trimming as the interval above, with the 21-character
 				// "_recurrence_startdate" suffix.
 				result.yh("ews:Recurrence_Duration",StringHelpers.Substring(name, 4, name.Length-21));

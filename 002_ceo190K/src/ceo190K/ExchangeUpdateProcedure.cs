@@ -73,10 +73,10 @@ internal class ExchangeUpdateProcedure:ExchangeProcedureBase, IOperation,IItemSi
   }
 
   public void Ut(OperationItem result){
-    if (!AL.IsNullOrEmpty(result.nX("ResponseCode"))) context.Ul(("ResponseCode"), result.nX("ResponseCode"));
-    if (!AL.IsNullOrEmpty(result.nX("MessageText"))) context.Ul(("MessageText"), result.nX("MessageText"));
-    if (!AL.IsNullOrEmpty(result.nX("ItemId"))) context.Ul(("ItemId"), result.nX("ItemId"));
-    if (!AL.IsNullOrEmpty(result.nX("ChangeKey"))) context.Ul(("ChangeKey"), result.nX("ChangeKey"));
+    if (!AL.IsNullOrEmpty(result.GetAttribute("ResponseCode"))) context.Ul(("ResponseCode"), result.GetAttribute("ResponseCode"));
+    if (!AL.IsNullOrEmpty(result.GetAttribute("MessageText"))) context.Ul(("MessageText"), result.GetAttribute("MessageText"));
+    if (!AL.IsNullOrEmpty(result.GetAttribute("ItemId"))) context.Ul(("ItemId"), result.GetAttribute("ItemId"));
+    if (!AL.IsNullOrEmpty(result.GetAttribute("ChangeKey"))) context.Ul(("ChangeKey"), result.GetAttribute("ChangeKey"));
       // A successful call always reports one affected row, whatever the response codes say.
       context.Ul(("@affectedrows"), ("1"));
     context.qP();

@@ -71,7 +71,7 @@ namespace ceo190K {
                         parser.P(mappings, ResponseMessagePath, false);
                         parser.m(response);
                         SimpleList<OperationItem> errors = parser.Y();
-                        throw new OperationException("ExchangeError [" + errors.Get(0).nX("ResponseCode") + "]", errors.Get(0).nX("MessageText"));
+                        throw new OperationException("ExchangeError [" + errors.Get(0).GetAttribute("ResponseCode") + "]", errors.Get(0).GetAttribute("MessageText"));
                     }
                     // The paging attributes on RootFolder are emitted as their own row before the
                     // folder rows. IndexedPagingOffset is the offset to pass back as nextpage.
@@ -120,7 +120,7 @@ namespace ceo190K {
                         parser.P(mappings, "/Envelope/Body/Fault", false);
                         parser.m(response);
                         SimpleList<OperationItem> faults = parser.Y();
-                        ex = new OperationException("ExchangeError [" + faults.Get(0).nX("ResponseCode") + "]", faults.Get(0).nX("MessageText"));
+                        ex = new OperationException("ExchangeError [" + faults.Get(0).GetAttribute("ResponseCode") + "]", faults.Get(0).GetAttribute("MessageText"));
                     }
                     throw new WrappedOperationException(ex);
                 }

@@ -123,7 +123,7 @@ namespace ceo190K  {
 					parser.P(mappings, responsePath, false);
 					parser.m(response);
 					SimpleList<OperationItem> rows = parser.Y();
-					throw new OperationException("ExchangeError [" + rows.Get(0).nX("ResponseCode") + "]", rows.Get(0).nX("MessageText"));
+					throw new OperationException("ExchangeError [" + rows.Get(0).GetAttribute("ResponseCode") + "]", rows.Get(0).GetAttribute("MessageText"));
 				}
 				// The first pass returns only the RootFolder paging attributes, so callers can
 				// work out whether more pages remain.
@@ -155,7 +155,7 @@ namespace ceo190K  {
 					parser.P(mappings, "/Envelope/Body/Fault", false);
 					parser.m(response);
 					SimpleList<OperationItem> rows = parser.Y();
-					ex = new OperationException("ExchangeError [" + rows.Get(0).nX("ResponseCode") + "]", rows.Get(0).nX("MessageText"));
+					ex = new OperationException("ExchangeError [" + rows.Get(0).GetAttribute("ResponseCode") + "]", rows.Get(0).GetAttribute("MessageText"));
 				}
 				throw new WrappedOperationException(ex);
 			}

@@ -79,7 +79,7 @@ namespace ceo190K  {
 					parser.P(mappings, responsePath, false);
 					parser.m(response);
 					SimpleList<OperationItem> rows = parser.Y();
-					throw new OperationException("ExchangeError [" + rows.Get(0).nX("ResponseCode") + "]", rows.Get(0).nX("MessageText"));
+					throw new OperationException("ExchangeError [" + rows.Get(0).GetAttribute("ResponseCode") + "]", rows.Get(0).GetAttribute("MessageText"));
 				}
 				mappings.Put("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage@ResponseClass", "ResponseClass");
 				mappings.Put("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/ResponseCode", "ResponseCode");
@@ -109,7 +109,7 @@ namespace ceo190K  {
 					for (int index = 0; index < parser.Y().Size(); index++) {
 						// Only the leaf of the attachment name is kept, so a name that holds a
 						// path cannot write outside the chosen folder.
-						string fileName = GetLeafName(parser.Y().Get(index).nX("ews:name"));
+						string fileName = GetLeafName(parser.Y().Get(index).GetAttribute("ews:name"));
 						
 						// Don't overwrite attachments when Overwrite false and file already exists
 						if (!overwrite && AL.FileExists(folder + fileName)) {
@@ -128,7 +128,7 @@ namespace ceo190K  {
 							fileName = candidate;
 						}
 						// The content is decoded before it is written.
-						AL.WriteFile(input, AL.FromBase64(parser.Y().Get(index).nX("ews:content")), folder + fileName);
+						AL.WriteFile(input, AL.FromBase64(parser.Y().Get(index).GetAttribute("ews:content")), folder + fileName);
 					}
 				}
 			}
@@ -140,7 +140,7 @@ namespace ceo190K  {
 					parser.P(mappings, "/Envelope/Body/Fault", false);
 					parser.m(response);
 					SimpleList<OperationItem> rows = parser.Y();
-					ex = new OperationException("ExchangeError [" + rows.Get(0).nX("ResponseCode") + "]", rows.Get(0).nX("MessageText"));
+					ex = new OperationException("ExchangeError [" + rows.Get(0).GetAttribute("ResponseCode") + "]", rows.Get(0).GetAttribute("MessageText"));
 				}
 				throw new WrappedOperationException(ex);
 			}

@@ -64,7 +64,7 @@ namespace ceo190K  {
 					parser.P(mappings, ResponsePath, false);
 					parser.m(response);
 					SimpleList<OperationItem> rows = parser.Y();
-					throw new OperationException("ExchangeError [" + rows.Get(0).nX("ResponseCode") + "]", rows.Get(0).nX("MessageText"));
+					throw new OperationException("ExchangeError [" + rows.Get(0).GetAttribute("ResponseCode") + "]", rows.Get(0).GetAttribute("MessageText"));
 				}
 				
 				// Grab all of the fields for each type of folder, if present
@@ -106,7 +106,7 @@ namespace ceo190K  {
 					parser.P(mappings, "/Envelope/Body/Fault", false);
 					parser.m(response);
 					SimpleList<OperationItem> rows = parser.Y();
-					ex = new OperationException("ExchangeError [" + rows.Get(0).nX("ResponseCode") + "]", rows.Get(0).nX("MessageText"));
+					ex = new OperationException("ExchangeError [" + rows.Get(0).GetAttribute("ResponseCode") + "]", rows.Get(0).GetAttribute("MessageText"));
 				}
 				throw new WrappedOperationException(ex);
 			}

@@ -189,7 +189,7 @@ namespace ceo190K
                writer.P(fieldXPathsByXPath, "/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage", false);
                writer.m(fullResponse);
                SimpleList<OperationItem> responseCodeErrorCnodes = writer.Y() as SimpleList<OperationItem>;
-               throw new OperationException("ExchangeError [" + responseCodeErrorCnodes.Get(0).nX("ResponseCode") + "]", responseCodeErrorCnodes.Get(0).nX("MessageText"));
+               throw new OperationException("ExchangeError [" + responseCodeErrorCnodes.Get(0).GetAttribute("ResponseCode") + "]", responseCodeErrorCnodes.Get(0).GetAttribute("MessageText"));
 
             }
             int fieldnameCount = O.ni("fieldname");
@@ -321,7 +321,7 @@ namespace ceo190K
                writer.P(fieldXPathsByXPath, "/Envelope/Body/Fault", false);
                writer.m(fullResponse);
                SimpleList<OperationItem> responseCodeErrorCnodes = writer.Y() as SimpleList<OperationItem>;
-               e = new OperationException("ExchangeError [" + responseCodeErrorCnodes.Get(0).nX("ResponseCode") + "]", responseCodeErrorCnodes.Get(0).nX("MessageText"));
+               e = new OperationException("ExchangeError [" + responseCodeErrorCnodes.Get(0).GetAttribute("ResponseCode") + "]", responseCodeErrorCnodes.Get(0).GetAttribute("MessageText"));
             }
             throw new WrappedOperationException(e);
          }

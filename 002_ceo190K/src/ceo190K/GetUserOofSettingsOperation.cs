@@ -84,16 +84,16 @@ namespace ceo190K
                     OperationItem errorNode = errorNodes.Get(0);
 
                     // check for Envelope/Body/Fault errors...
-                    if (!AL.IsNullOrEmpty(errorNode.nX("FaultCode")))
+                    if (!AL.IsNullOrEmpty(errorNode.GetAttribute("FaultCode")))
                     {
-                        errorString = errorString.Replace("<code>", errorNode.nX("FaultCode"));
-                        faultString = errorNode.nX("FaultString");
+                        errorString = errorString.Replace("<code>", errorNode.GetAttribute("FaultCode"));
+                        faultString = errorNode.GetAttribute("FaultString");
                     }
-                    else if (!AL.IsNullOrEmpty(errorNode.nX("ResponseCode")))
+                    else if (!AL.IsNullOrEmpty(errorNode.GetAttribute("ResponseCode")))
                     {
                         // or Envelope/Body/GetUserOofSettingsResponse/ResponseMessage errors...
-                        errorString = errorString.Replace("<code>", errorNode.nX("ResponseCode"));
-                        faultString = errorNode.nX("MessageText");
+                        errorString = errorString.Replace("<code>", errorNode.GetAttribute("ResponseCode"));
+                        faultString = errorNode.GetAttribute("MessageText");
                     }
 
                     throw new OperationException(errorString, faultString);
@@ -124,7 +124,7 @@ namespace ceo190K
                     writer.P(fieldXPathsByXPath, "/Envelope/Body/Fault", false);
                     writer.m(responseString);
                     SimpleList<OperationItem> responseCodeErrorCnodes = writer.Y() as SimpleList<OperationItem>;
-                    e = new OperationException("ExchangeError [" + responseCodeErrorCnodes.Get(0).nX("ResponseCode") + "]", responseCodeErrorCnodes.Get(0).nX("MessageText"));
+                    e = new OperationException("ExchangeError [" + responseCodeErrorCnodes.Get(0).GetAttribute("ResponseCode") + "]", responseCodeErrorCnodes.Get(0).GetAttribute("MessageText"));
                 }
                 throw new WrappedOperationException(e);
             }

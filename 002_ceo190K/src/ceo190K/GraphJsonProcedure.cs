@@ -45,7 +45,7 @@ internal class GraphJsonProcedure:ODataRequestBuilder,IOperation{
     request.xi("application/json");
 
     //pass the bearer token here
-    request.xS("Bearer " + input.nX("oauthaccesstoken"));
+    request.xS("Bearer " + input.GetAttribute("oauthaccesstoken"));
 
     HttpExchange client=new HttpExchange(request);
 

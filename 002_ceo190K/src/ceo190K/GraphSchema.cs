@@ -57,9 +57,9 @@ namespace ceo190K {
     public override void gs() {
       resultPath = "/json/";
 
-      string url = w.nX("url");
-      string DestinationId = w.nX("DestinationId");
-      string MessageId = w.nX("MessageId");
+      string url = w.GetAttribute("url");
+      string DestinationId = w.GetAttribute("DestinationId");
+      string MessageId = w.GetAttribute("MessageId");
 
       g = url + O + "messages/" + Uri.EscapeDataString(MessageId ?? "") + "/move";
       M = "{\"DestinationId\":\"" + EscapeJson(DestinationId) + "\"}";
@@ -756,10 +756,10 @@ namespace ceo190K {
   }
   internal class GraphReplyToMessageProcedure : GraphJsonProcedure {
     public override void gs() {
-      string url = w.nX("url");
-      string Comment = w.nX("Comment");
-      bool toAll = AL.ParseBool(w.nX("toAll"), false);
-      string MessageId = w.nX("MessageId");
+      string url = w.GetAttribute("url");
+      string Comment = w.GetAttribute("Comment");
+      bool toAll = AL.ParseBool(w.GetAttribute("toAll"), false);
+      string MessageId = w.GetAttribute("MessageId");
       string json = "{\"comment\":\"" + EscapeJson(Comment) + "\"}";
       
       g = url + O + "messages/" + Uri.EscapeDataString(MessageId ?? "") + "/reply" + (toAll ? "All" : "");
@@ -786,11 +786,11 @@ namespace ceo190K {
   internal class GraphRespondToEventProcedure : GraphJsonProcedure {
     internal static byte[] sm;
     public override void gs() {
-      string url = w.nX("url");
-      string responseType = w.nX("ResponseType");
-      string eventId = w.nX("EventId");
-      bool sendResponse = AL.ParseBool(w.nX("SendResponse"), true);
-      string comment = w.nX("Comment");
+      string url = w.GetAttribute("url");
+      string responseType = w.GetAttribute("ResponseType");
+      string eventId = w.GetAttribute("EventId");
+      bool sendResponse = AL.ParseBool(w.GetAttribute("SendResponse"), true);
+      string comment = w.GetAttribute("Comment");
 
       if (AL.IsNullOrEmpty(eventId)) {
         throw GraphResources.K("500", "Column {0} is required", "EventId");

@@ -15,22 +15,22 @@ namespace ceo190K
         /// </summary>
         public override void gs()
         {
-            String x = w.nX("url");
+            String x = w.GetAttribute("url");
             /// Build JSON to send email
-            String idv = w.nX("Id");
-            String AttachmentsJSONv = AL.DefaultIfEmpty(w.nX("Attachments"), "");
-            Boolean fe = AL.IsNullOrEmpty(w.nX("FileName"));
+            String idv = w.GetAttribute("Id");
+            String AttachmentsJSONv = AL.DefaultIfEmpty(w.GetAttribute("Attachments"), "");
+            Boolean fe = AL.IsNullOrEmpty(w.GetAttribute("FileName"));
             if (!fe)
             {
-                String FileAttachment = w.nX("FileName") + ",";
-                fe = AL.IsNullOrEmpty(w.nX("LocalFile"));
+                String FileAttachment = w.GetAttribute("FileName") + ",";
+                fe = AL.IsNullOrEmpty(w.GetAttribute("LocalFile"));
                 if (!fe)
                 {
-                    FileAttachment += "@" + w.nX("LocalFile");
+                    FileAttachment += "@" + w.GetAttribute("LocalFile");
                 }
                 else
                 {
-                    FileAttachment += w.nX("ContentBytes");
+                    FileAttachment += w.GetAttribute("ContentBytes");
                 }
                 AttachmentsJSONv = FileAttachment + ";" + AttachmentsJSONv;
             }
@@ -45,15 +45,15 @@ namespace ceo190K
             {
             for (int i = 0; i < fin.Length; i++)
             {
-                fe = AL.IsNullOrEmpty(w.nX(fin[i]));
+                fe = AL.IsNullOrEmpty(w.GetAttribute(fin[i]));
                 if (!fe)
                 {
-                    String val = w.nX(fin[i]);
+                    String val = w.GetAttribute(fin[i]);
 
                     fe = !fin[i].Equals("ToRecipients");
                     if (!fe)
                     {
-                        String[] arr = AL.Split(w.nX(fin[i]), ";");
+                        String[] arr = AL.Split(w.GetAttribute(fin[i]), ";");
                         val = "[";
                         foreach (String s in arr)
                         {

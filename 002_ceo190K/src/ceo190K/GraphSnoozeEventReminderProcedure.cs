@@ -15,9 +15,9 @@ namespace ceo190K
         /// </summary>
         public override void gs()
         {
-            String x = w.nX("url");
+            String x = w.GetAttribute("url");
             /// Build the request for the SnoozeEventReminder method
-            String EventId = w.nX("EventId");
+            String EventId = w.GetAttribute("EventId");
             if (AL.IsNullOrEmpty(EventId))
             {
                 Object[] args;
@@ -26,8 +26,8 @@ namespace ceo190K
                 throw GraphResources.K("500", "Column {0} is required", args);
             }
 
-            String localTime = w.nX("dateTime");
-            String timeZone = w.nX("timeZone");
+            String localTime = w.GetAttribute("dateTime");
+            String timeZone = w.GetAttribute("timeZone");
             if (AL.IsNullOrEmpty(localTime) || AL.IsNullOrEmpty(timeZone))
             {
                 Object[] args;

@@ -28,7 +28,7 @@ namespace ceo190K
             HttpRequestSettings r1 = new HttpRequestSettings(this.w);
             HttpExchange pingD = new HttpExchange(r1);
             r1.u("application/json");
-            r1.xS("Bearer " + this.w.nX("oauthaccesstoken"));
+            r1.xS("Bearer " + this.w.GetAttribute("oauthaccesstoken"));
             r1.xi("application/json");
             r1.lM(uri);
             try

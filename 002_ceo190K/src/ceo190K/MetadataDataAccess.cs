@@ -532,7 +532,7 @@ namespace ceo190K {
 																	for (int index = 0; index < properties.B(); index++)
 																	{
 																		OperationItem property = properties.Y(index);
-																		string name = AL.PropertyKey(property.nX("PropertyName"));
+																		string name = AL.PropertyKey(property.GetAttribute("PropertyName"));
 																		// These three properties are skipped, so their Value
 																		// column is never filled from the live connection.
 																		condition = StringHelpers.EqualsIgnoreCase(name, "RTK") || StringHelpers.EqualsIgnoreCase(name, "OAuthClientId") || StringHelpers.EqualsIgnoreCase(name, "OAuthClientSecret");
@@ -835,17 +835,17 @@ namespace ceo190K {
 					{
 						OperationItem row = MetadataRows.G();
 						// Without a key column, the entry's own Id field is read.
-						row.yh("Id", entry.nX(AL.IsNullOrEmpty(keyColumn) ? "Id" : keyColumn));
+						row.yh("Id", entry.GetAttribute(AL.IsNullOrEmpty(keyColumn) ? "Id" : keyColumn));
 						row.yh("Batch", batch);
 						row.yh("Operation", operation);
 						// A Message is only set for a failed entry with a non-empty error message.
 						// It is FAILED when there is no status code, and otherwise code:message,
 						// for example 404:Not found.
-						condition = !AL.ParseBool(entry.nX("Success"), false);
+						condition = !AL.ParseBool(entry.GetAttribute("Success"), false);
 						if (condition)
 						{
-							string errorMessage = entry.nX("ErrorMessage");
-							string errorStatusCode = entry.nX("ErrorStatusCode");
+							string errorMessage = entry.GetAttribute("ErrorMessage");
+							string errorStatusCode = entry.GetAttribute("ErrorStatusCode");
 							condition = !AL.IsNullOrEmpty(errorMessage);
 							if (condition)
 							{
@@ -2086,7 +2086,7 @@ namespace ceo190K {
 			SimpleList<OperationItem> filtered = new SimpleList<OperationItem>();
 			foreach (OperationItem row in rows)
 			{
-				string cell = row.nX(columnName);
+				string cell = row.GetAttribute(columnName);
 				bool condition = cell != null;
 				if (condition)
 				{

@@ -140,7 +140,7 @@ namespace ceo190K
                writer.P(fieldXPathsByXPath, "/Envelope/Body/Fault",false);
                writer.m(responseString);
                SimpleList<OperationItem> responseCodeErrorCnodes = writer.Y() as SimpleList<OperationItem>;
-               e = new OperationException("ExchangeError [" + responseCodeErrorCnodes.Get(0).nX("ResponseCode") + "]", responseCodeErrorCnodes.Get(0).nX("MessageText"));
+               e = new OperationException("ExchangeError [" + responseCodeErrorCnodes.Get(0).GetAttribute("ResponseCode") + "]", responseCodeErrorCnodes.Get(0).GetAttribute("MessageText"));
             }
             throw new WrappedOperationException(e);
          }
@@ -164,7 +164,7 @@ namespace ceo190K
 
             OperationItem a = mirorelBox.qJ();
             AL.CopyAttributes(mirorelBox.qa(), a, false);
-               a.yh("foldername", a.nX("folderdisplayname"));
+               a.yh("foldername", a.GetAttribute("folderdisplayname"));
          a.yh("select", "DisplayName,FolderId");
          a.yh("fieldname#", "DisplayName");
          a.yh("fieldname#", "FolderId");
@@ -177,15 +177,15 @@ namespace ceo190K
 
             // The display name is XML-escaped before it is placed into the filter constant, so quotes
             // or markup in the name stay part of the value.
-            a.yh("filter", "<t:IsEqualTo><t:FieldURI FieldURI=\"folder:DisplayName\" /><t:FieldURIOrConstant><t:Constant Value=\"" + System.Security.SecurityElement.Escape(a.nX("folderdisplayname")) + "\" /></t:FieldURIOrConstant></t:IsEqualTo>");
+            a.yh("filter", "<t:IsEqualTo><t:FieldURI FieldURI=\"folder:DisplayName\" /><t:FieldURIOrConstant><t:Constant Value=\"" + System.Security.SecurityElement.Escape(a.GetAttribute("folderdisplayname")) + "\" /></t:FieldURIOrConstant></t:IsEqualTo>");
 
             OperationItem[] processXRes = mirorelBox.Ug(new FindFolderOperation(), a);
 
             for (int i = 0; i < processXRes.Length; i++)
             {
-            if (!AL.IsNullOrEmpty(processXRes[i].nX("displayname")))
+            if (!AL.IsNullOrEmpty(processXRes[i].GetAttribute("displayname")))
             {
-               FolderID = processXRes[i].nX("folderid");
+               FolderID = processXRes[i].GetAttribute("folderid");
 
             }
          }

@@ -11,7 +11,7 @@ namespace ceo190K {
             if (ddq == null)
                 ddq = new ODataQueryTranslator();
             if (AL.IsNullOrEmpty(X))
-                X = w.nX("url");
+                X = w.GetAttribute("url");
             dea = ddd.eP("SupportsFormulas", dea);
             ddq.PF(ddd.eP("UseGMT", false));
             ddq.PQ(ddd.eP("convertdatetimetogmt", false) || ddd.eP("ConvertToGMT", false));
@@ -118,7 +118,7 @@ namespace ceo190K {
             String apply = ddq.N();
             // The key URL is used only for a plain search with no aggregation, no preset url in
             // ddr, filtering still on and a non-empty idUrl from the key lookup.
-            bool useIdUrl = AL.IsNullOrEmpty(apply) && s && !AL.IsNullOrEmpty(idUrl) && AL.IsNullOrEmpty(ddr) && "search".Equals(w.nX("urltype"));
+            bool useIdUrl = AL.IsNullOrEmpty(apply) && s && !AL.IsNullOrEmpty(idUrl) && AL.IsNullOrEmpty(ddr) && "search".Equals(w.GetAttribute("urltype"));
             if (ddx && !useIdUrl) {
                 pageSize = ddd.G("PageSize", 1000);
                 deb = 0;
@@ -192,7 +192,7 @@ namespace ceo190K {
                 w.yh("keynames", keyNames.ToString());
                 w.yh("keytypes", keyTypes.ToString());
             }
-            if (AL.IsNullOrEmpty(w.nX("directurl"))) {
+            if (AL.IsNullOrEmpty(w.GetAttribute("directurl"))) {
                 String select = ddq.D();
                 if (limit > 0) {
                     if (U) {
@@ -268,7 +268,7 @@ namespace ceo190K {
                 if (!isNavigation) {
                     w.yh("kind", table.GetExtraInfo("other:TableKind"));
                 } else {
-                    if (AL.IsNullOrEmpty(w.nX("apply"))) {
+                    if (AL.IsNullOrEmpty(w.GetAttribute("apply"))) {
                         w.yh("kind", AL.EqualsIgnoreCase(table.GetExtraInfo("other:TableKind"), "navigation_set") ? "EntitySet" : "Singleton");
                         if (!parentIsSingle) {
                             if (!parentFiltered) {
@@ -276,7 +276,7 @@ namespace ceo190K {
                                 // The related set is pushed as the navigation target when there is
                                 // no URL yet or the URL already uses $expand. The parent href, the
                                 // text before the last '/', becomes the table href.
-                                if (!hasUrl || w.nX("url").Contains("$expand=")) {
+                                if (!hasUrl || w.GetAttribute("url").Contains("$expand=")) {
                                     ddy = StringHelpers.Substring(tableHref, tableHref.LastIndexOf('/') + 1);
                                     w.yh("pushonnavigation", ddy);
                                 }
@@ -295,7 +295,7 @@ namespace ceo190K {
                         tableHref = X + AL.EscapeUrl(parser.GetSelect().GetTableName());
                 }
                 if (!parentFiltered) {
-                    if (w.nX("urltype").Equals("search")) {
+                    if (w.GetAttribute("urltype").Equals("search")) {
                         w.yh("url", tableHref);
                         w.yh("urltype", "entityhref");
                         w.yh("tablename", parser.GetSelect().GetTableName());
@@ -466,7 +466,7 @@ namespace ceo190K {
         private static void CollectParentKeys(ColumnInfo[] columns, TypedHashtable<String, String> values, OperationItem parameters) {
             foreach (ColumnInfo column in columns) {
                 if (column.GetIsKey() && ODataRequestBuilder.x(column)) {
-                    String value = parameters.nX(column.GetColumnName());
+                    String value = parameters.GetAttribute(column.GetColumnName());
                     if (!AL.IsNullOrEmpty(value))
                         values.Put(column.GetColumnName(), value);
                 }
@@ -518,9 +518,9 @@ namespace ceo190K {
             }
             pageIndex++;
             currentPage = nextPage;
-            if (isFirstPage && !AL.IsNullOrEmpty(result.nX("meta:keeppaging"))) {
+            if (isFirstPage && !AL.IsNullOrEmpty(result.GetAttribute("meta:keeppaging"))) {
                 keepPaging = true;
-                nextPage = result.nX("meta:keeppaging");
+                nextPage = result.GetAttribute("meta:keeppaging");
             } else {
                 // A new next link is taken only when none is pending or a rabbithole is queued. A
                 // page link and a queued rabbithole are combined as "rabbithole=link|rest".
@@ -530,7 +530,7 @@ namespace ceo190K {
                         nextPage = ODataRequestBuilder.L(result, w);
                     else {
                         if (result.nc().ContainsKey("meta:nextpage")) {
-                            String link = result.nX("meta:nextpage");
+                            String link = result.GetAttribute("meta:nextpage");
                             if (!AL.IsNullOrEmpty(rabbitHole) && !AL.IsNullOrEmpty(link))
                                 nextPage = "rabbithole=" + (link.StartsWith("rabbithole=") ? StringHelpers.Substring(link, 11) : link) + "|" + StringHelpers.Substring(rabbitHole, 11);
                             else if (!AL.IsNullOrEmpty(link))

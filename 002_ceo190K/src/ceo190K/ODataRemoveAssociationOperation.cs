@@ -39,7 +39,7 @@ namespace ceo190K {
 
 			check = !AL.IsNullOrEmpty(X);
 			if (!check) {
-				X = w.nX("url");
+				X = w.GetAttribute("url");
 			}
 
 			refSetUrl = ODataRequestBuilder.A(X, refTable, context, dfp);

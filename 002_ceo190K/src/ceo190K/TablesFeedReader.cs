@@ -353,7 +353,7 @@ namespace ceo190K {
 				currentEntity = new FeedTableEntry();
 				// Without a feed title, the name falls back to the text after the last '/' of J.
 				currentEntity.G = rows.Size() == 0 ? StringHelpers.Substring(J,
-					J.LastIndexOf('/') + 1) : rows.Get(0).nX("name");
+					J.LastIndexOf('/') + 1) : rows.Get(0).GetAttribute("name");
 				// One trailing slash is dropped so the href matches the form of parsed entity
 				// hrefs for the duplicate check in U().
 				currentEntity.P = J.EndsWith("/") ? StringHelpers.Substring(J, 0, J.Length - 1) : J;

@@ -107,7 +107,7 @@ namespace ceo190K {
                         SimpleList<OperationItem> rows = outputs.Y();
                         // A non-success response is turned into an exception that carries the
                         // server's ResponseCode and MessageText.
-                        throw new OperationException("ExchangeError [" + rows.Get(0).nX("ResponseCode") + "]", rows.Get(0).nX("MessageText"));
+                        throw new OperationException("ExchangeError [" + rows.Get(0).GetAttribute("ResponseCode") + "]", rows.Get(0).GetAttribute("MessageText"));
                     }
                 } catch (Exception ex) {
                     // A SOAP fault replaces whatever exception was caught with one built from
@@ -121,7 +121,7 @@ namespace ceo190K {
                         outputs.P(xpaths, "/Envelope/Body/Fault", false);
                         outputs.m(response);
                         SimpleList<OperationItem> faultRows = outputs.Y();
-                        ex = new OperationException("ExchangeError [" + faultRows.Get(0).nX("ResponseCode") + "]", faultRows.Get(0).nX("MessageText"));
+                        ex = new OperationException("ExchangeError [" + faultRows.Get(0).GetAttribute("ResponseCode") + "]", faultRows.Get(0).GetAttribute("MessageText"));
                     }
 
                     throw new WrappedOperationException(ex);
@@ -620,8 +620,8 @@ namespace ceo190K {
             outputs.yh("oauthversion", O);
             OAuthClientCredentials.z((IDataConnection)inputs.nn("connection"), outputs, d, c, w);
             // The client id and secret are read back after OAuthClientCredentials.z has filled them into the outputs.
-            P = outputs.nX("client_id");
-            j = outputs.nX("client_secret");
+            P = outputs.GetAttribute("client_id");
+            j = outputs.GetAttribute("client_secret");
         }
 
         /// <summary>
@@ -743,12 +743,12 @@ namespace ceo190K {
         /// resource passed in.
         /// </summary>
         public AzureADOAuthFlow(string resource, OperationItem outputs) {
-            endpointVersion = outputs.nX("oauthendpointversion");
+            endpointVersion = outputs.GetAttribute("oauthendpointversion");
             base.O = "2.0";
             SetEndpointUrls();
             K(outputs);
             if (AL.EqualsIgnoreCase(endpointVersion, "2.0")) {
-                k = outputs.nX("scope");
+                k = outputs.GetAttribute("scope");
             } else {
                 a = resource;
             }

@@ -226,9 +226,9 @@ namespace ceo190K
 			for (int i = 0; i < vals.Length; i++)
 			{
 				key = vals[i];
-				if (AL.IsNullOrEmpty(oOutput.nX(key)) == false)
+				if (AL.IsNullOrEmpty(oOutput.GetAttribute(key)) == false)
 				{
-					_oRequest.Ul(StringHelpers.Substring(key, 4), oOutput.nX(key));
+					_oRequest.Ul(StringHelpers.Substring(key, 4), oOutput.GetAttribute(key));
 				}
 			}
 			
@@ -256,19 +256,19 @@ namespace ceo190K
 			_oRequest = req;
 			B(_oRequest, true);
 
-			if (AL.IsNullOrEmpty(r.nX("emailaddress")))
+			if (AL.IsNullOrEmpty(r.GetAttribute("emailaddress")))
 			{
 				throw new OperationException("401", "The email address must be specified.");
 			}
 
-			if (AL.IsNullOrEmpty(r.nX("itemid")))
+			if (AL.IsNullOrEmpty(r.GetAttribute("itemid")))
 			{
 				throw new OperationException("401", "ItemId must be specified.");
 			}
 
-			if (AL.IsNullOrEmpty(r.nX("sendmeetinginvitations")) == false)
+			if (AL.IsNullOrEmpty(r.GetAttribute("sendmeetinginvitations")) == false)
 			{
-				string param = r.nX("sendmeetinginvitations").ToLower();
+				string param = r.GetAttribute("sendmeetinginvitations").ToLower();
 				if (!(param.Equals("sendtonone") || param.Equals("sendonlytoall") || param.Equals("sendtoallandsavecopy") || param.Equals("sendonlytochanged")))
 				{
 					throw new OperationException("ExchangeError", "SendMeetingInvitations must be one of 'SendToNone', 'SendOnlyToAll', 'SendToAllAndSaveCopy', 'SendOnlyToChanged'.");
@@ -295,7 +295,7 @@ namespace ceo190K
 			{
 				// An insert appends without checking for an existing entry with the same address,
 				// so a repeated insert adds a duplicate.
-				_aAttendees.Add(new ctAttendee(r.nX("name"), r.nX("emailaddress")));
+				_aAttendees.Add(new ctAttendee(r.GetAttribute("name"), r.GetAttribute("emailaddress")));
 			}
 			else
 			{
@@ -313,11 +313,11 @@ namespace ceo190K
 				foreach (ctAttendee a in _aAttendees)
 				{
 					// If this attendee is already in the list 
-					if (StringHelpers.EqualsIgnoreCase(r.nX("emailaddress"), a.GetOriginalEmailAddress()))
+					if (StringHelpers.EqualsIgnoreCase(r.GetAttribute("emailaddress"), a.GetOriginalEmailAddress()))
 					{
 						found = true;
 						// Update the name
-						a.SetName(r.nX("name"));
+						a.SetName(r.GetAttribute("name"));
 						// Update the email address, if specified
                         if (!StringHelpers.EqualsIgnoreCase(newEmailAddress, ""))
                         {
@@ -365,7 +365,7 @@ namespace ceo190K
             GetItemOperation op = new GetItemOperation();
 			AL.CopyAttributes(oHelper, r, false);
 			OperationItem[] resInfoSet = _oRequest.Ug(op, r);
-			string response = resInfoSet[0].nX("response");
+			string response = resInfoSet[0].GetAttribute("response");
 			XmlItemReader p = new XmlItemReader(_oRequest);
 			// The same XPath marks both the rows and the source, so each Mailbox element becomes
 			// one row with its name and email address.
@@ -376,7 +376,7 @@ namespace ceo190K
 			// Loop through them and stuff them into our new List
 			foreach (OperationItem t in rows)
             {
-				l.Add(new ctAttendee(t.nX("name"), t.nX("emailaddress")));
+				l.Add(new ctAttendee(t.GetAttribute("name"), t.GetAttribute("emailaddress")));
 			}
 			
 			return l;

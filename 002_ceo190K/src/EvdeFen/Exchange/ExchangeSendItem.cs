@@ -109,7 +109,7 @@ namespace ceo190K {
           SimpleList<OperationItem> dr = log.Y();
           // A fault reply is expected to give at least one record; the first record's code and
           // string make up the error.
-          ex1 = new OperationException("ExchangeError [" + dr.Get(0).nX("ResponseCode") + "]", dr.Get(0).nX("MessageText"));
+          ex1 = new OperationException("ExchangeError [" + dr.Get(0).GetAttribute("ResponseCode") + "]", dr.Get(0).GetAttribute("MessageText"));
         }
         throw new WrappedOperationException(ex1);
       }

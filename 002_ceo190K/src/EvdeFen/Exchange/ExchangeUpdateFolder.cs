@@ -64,7 +64,7 @@ namespace ceo190K {
           log.P(responseSchema, "/Envelope/Body/UpdateFolderResponse/ResponseMessages/UpdateFolderResponseMessage", false);
           log.m(xml);
           SimpleList<OperationItem> dr = log.Y();
-          throw new OperationException("ExchangeError [" + dr.Get(0).nX("ResponseCode") + "]", dr.Get(0).nX("MessageText"));
+          throw new OperationException("ExchangeError [" + dr.Get(0).GetAttribute("ResponseCode") + "]", dr.Get(0).GetAttribute("MessageText"));
         }
 
         // The folder element is named after the folder's type, so each type in FindFolderOperation.b is tried,
@@ -92,7 +92,7 @@ namespace ceo190K {
           log.P(responseSchema, "/Envelope/Body/Fault", false);
           log.m(xml);
           SimpleList<OperationItem> dr = log.Y();
-          ex1 = new OperationException("ExchangeError [" + dr.Get(0).nX("ResponseCode") + "]", dr.Get(0).nX("MessageText"));
+          ex1 = new OperationException("ExchangeError [" + dr.Get(0).GetAttribute("ResponseCode") + "]", dr.Get(0).GetAttribute("MessageText"));
         }
         throw new WrappedOperationException(ex1);
       }
