@@ -153,7 +153,7 @@ namespace ceo190K {
 		internal void B(string[] record, int kind) {
 			OperationItem row = new OperationItem();
 			for (int i = 0; i < Columns.Length && i < record.Length; i++) {
-				row.yc(Columns[i], record[i]);
+				row.ReplaceAttribute(Columns[i], record[i]);
 			}
 			rows.Add(row);
 		}

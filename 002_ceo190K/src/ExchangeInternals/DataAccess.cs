@@ -51,7 +51,7 @@ namespace ceo190K {
 		private OperationItem GraphInput() {
 			OperationItem values = new OperationItem();
 			if (Graph) {
-				values.yc("url", GraphHelpers.V(connection));
+				values.ReplaceAttribute("url", GraphHelpers.V(connection));
 			}
 			return values;
 		}
@@ -80,13 +80,13 @@ namespace ceo190K {
 				if (exec.GetColumns() != null) {
 					foreach (SqlColumn column in exec.GetColumns()) {
 						if (!column.IsValueNull()) {
-							values.yc(column.GetColumnName().TrimStart('@'), column.EvaluateValue().GetValueAsString(""));
+							values.ReplaceAttribute(column.GetColumnName().TrimStart('@'), column.EvaluateValue().GetValueAsString(""));
 						}
 					}
 				}
 				if (parameters != null) {
 					foreach (QueryParameter p in parameters) {
-						values.yc(p.GetName().TrimStart('@'), p.GetValueAsString());
+						values.ReplaceAttribute(p.GetName().TrimStart('@'), p.GetValueAsString());
 					}
 				}
 				OperationItem[] outputs = Data.RunProcedure(Procedure(Named(exec.GetSPName(), Graph)), parser, values);
@@ -112,7 +112,7 @@ namespace ceo190K {
 			if (parser.GetSelect() == null && statement.GetColumns() != null) {
 				foreach (SqlColumn column in statement.GetColumns()) {
 					if (!column.IsValueNull()) {
-						values.yc(column.GetColumnName(), column.EvaluateValue().GetValueAsString(""));
+						values.ReplaceAttribute(column.GetColumnName(), column.EvaluateValue().GetValueAsString(""));
 					}
 				}
 			}
@@ -130,7 +130,7 @@ namespace ceo190K {
 				// A page that names the next one (rows@next) is followed by a run for that page.
 				List<OperationItem> all = new List<OperationItem>(rows);
 				for (string next = Next(rows); !AL.IsNullOrEmpty(next); next = Next(rows)) {
-					values.yc("rows@next", next);
+					values.ReplaceAttribute("rows@next", next);
 					rows = Data.RunProcedure(Procedure(GraphOperations + name), parser, values);
 					all.AddRange(rows);
 				}
@@ -242,7 +242,7 @@ namespace ceo190K {
 			SqlCriteria criteria = expression as SqlCriteria;
 			SqlExpressionList list = criteria == null ? null : criteria.GetRight() as SqlExpressionList;
 			if (Enhanced && list != null && criteria.GetOperator() == ComparisonType.IN && criteria.GetLeft() is SqlGeneralColumn) {
-				values.yc(((SqlGeneralColumn)criteria.GetLeft()).GetColumnName(), string.Join(",", Array.ConvertAll(list.GetExprList(), v => v.Evaluate().GetValueAsString(null))));
+				values.ReplaceAttribute(((SqlGeneralColumn)criteria.GetLeft()).GetColumnName(), string.Join(",", Array.ConvertAll(list.GetExprList(), v => v.Evaluate().GetValueAsString(null))));
 			}
 			if (criteria == null || criteria.GetOperator() != ComparisonType.EQUAL) {
 				return;
@@ -250,7 +250,7 @@ namespace ceo190K {
 			SqlGeneralColumn column = criteria.GetLeft() as SqlGeneralColumn;
 			SqlValueExpression value = criteria.GetRight() as SqlValueExpression;
 			if (column != null && value != null) {
-				values.yc(column.GetColumnName(), value.Evaluate().GetValueAsString(null));
+				values.ReplaceAttribute(column.GetColumnName(), value.Evaluate().GetValueAsString(null));
 			}
 		}
 	}

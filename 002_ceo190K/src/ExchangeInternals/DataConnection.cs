@@ -95,7 +95,7 @@ namespace ceo190K {
 		internal OperationItem[] RunProcedure(IOperation procedure, SqlParser query, OperationItem values) {
 			OperationItem input = new OperationItem();
 			foreach (KeyValuePair<string, string> property in properties) {
-				input.yc(property.Key, property.Value);
+				input.ReplaceAttribute(property.Key, property.Value);
 			}
 			AL.CopyAttributes(values, input, true);
 			OperationContext context = new OperationContext(input);
@@ -324,9 +324,9 @@ namespace ceo190K {
 
 		private OperationItem[] RunGraph(string procedure, string table) {
 			OperationItem values = new OperationItem();
-			values.yc("url", GraphHelpers.V(this));
+			values.ReplaceAttribute("url", GraphHelpers.V(this));
 			if (table != null) {
-				values.yc("tablename", table);
+				values.ReplaceAttribute("tablename", table);
 			}
 			return RunProcedure(ProcedureDataAccess.Procedure("MELMETRO.OUTLOOKADOOPS." + procedure), null, values);
 		}

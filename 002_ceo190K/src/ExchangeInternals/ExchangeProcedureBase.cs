@@ -79,9 +79,9 @@ namespace ceo190K {
 		protected internal string x(string table, string filter) {
 			OperationItem request = w.qJ();
 			AL.CopyAttributes(r, request, true);
-			request.yc("foldername", table.ToLower());
-			request.yc("select", "itemid");
-			request.yc("filter", filter ?? "");
+			request.ReplaceAttribute("foldername", table.ToLower());
+			request.ReplaceAttribute("select", "itemid");
+			request.ReplaceAttribute("filter", filter ?? "");
 			List<string> ids = new List<string>();
 			foreach (OperationItem item in w.Ug(new FindItemOperation(), request)) {
 				foreach (string name in item.nO()) {
@@ -97,9 +97,9 @@ namespace ceo190K {
 		protected internal string j(string table, string itemId) {
 			OperationItem request = w.qJ();
 			AL.CopyAttributes(r, request, true);
-			request.yc("foldername", table.ToLower());
-			request.yc("itemid", itemId);
-			request.yc("select", "ChangeKey");
+			request.ReplaceAttribute("foldername", table.ToLower());
+			request.ReplaceAttribute("itemid", itemId);
+			request.ReplaceAttribute("select", "ChangeKey");
 			request.yh("fieldname#", "ChangeKey");
 			request.yh("fieldotherxpath#", N(table) + "/ItemId@ChangeKey");
 			request.yh("fielduri#", "item:ItemId");
@@ -116,8 +116,8 @@ namespace ceo190K {
 		protected internal string GetFolderChangeKey(string table, string folderId) {
 			OperationItem request = w.qJ();
 			AL.CopyAttributes(r, request, true);
-			request.yc("foldername", table.ToLower());
-			request.yc("folderid", folderId);
+			request.ReplaceAttribute("foldername", table.ToLower());
+			request.ReplaceAttribute("folderid", folderId);
 			request.yh("fieldname#", "FolderChangeKey");
 			request.yh("fieldotherxpath#", "/Folders/Folder/FolderId@ChangeKey");
 			foreach (OperationItem item in w.Ug(new GetFolderOperation(), request)) {

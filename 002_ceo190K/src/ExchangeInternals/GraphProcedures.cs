@@ -90,9 +90,9 @@ namespace ceo190K {
 				output.nz(row.nt());
 			}
 			foreach (string name in row.nO()) {
-				output.yc(name, row.GetAttribute(name));
+				output.ReplaceAttribute(name, row.GetAttribute(name));
 			}
-			output.yc("@affectedrows", "1");
+			output.ReplaceAttribute("@affectedrows", "1");
 			dcy.qP();
 		}
 
@@ -173,7 +173,7 @@ namespace ceo190K {
 			OperationItem outputs = new OperationItem();
 			AL.CopyAttributes(context.qa(), outputs, true);
 			if (AL.IsNullOrEmpty(outputs.GetAttribute("scope"))) {
-				outputs.yc("scope", "https://graph.microsoft.com/.default offline_access");
+				outputs.ReplaceAttribute("scope", "https://graph.microsoft.com/.default offline_access");
 			}
 			return outputs;
 		}

@@ -37,7 +37,7 @@ namespace ceo190K {
 		public ObjectList nt() { return row; }
 		/// <summary>Sets the value of a name at an index (0 is name#1).</summary>
 		public void ch(string name, string value, int at) {
-			yc(name + "#" + (at + 1), value);
+			ReplaceAttribute(name + "#" + (at + 1), value);
 		}
 
 		public bool Has(string name) {
@@ -48,14 +48,14 @@ namespace ceo190K {
 		public void yh(string name, string value) {
 			if (name.EndsWith("#")) {
 				string baseName = name.Substring(0, name.Length - 1);
-				yc(baseName + "#" + (ns(baseName) + 1), value);
+				ReplaceAttribute(baseName + "#" + (ns(baseName) + 1), value);
 				return;
 			}
-			yc(name, value);
+			ReplaceAttribute(name, value);
 		}
 
 		/// <summary>Sets an attribute, replacing any value it had.</summary>
-		public void yc(string name, string value) {
+		public void ReplaceAttribute(string name, string value) {
 			if (!values.ContainsKey(name)) {
 				names.Add(name);
 			}
@@ -79,7 +79,7 @@ namespace ceo190K {
 		/// <summary>Copies every attribute of another item (replacing those of the same name).</summary>
 		public void nR(OperationItem other) {
 			foreach (string name in other.nO()) {
-				yc(name, other.GetAttribute(name));
+				ReplaceAttribute(name, other.GetAttribute(name));
 			}
 		}
 
@@ -240,7 +240,7 @@ namespace ceo190K {
 		/// <summary>An item holding the values a view shows (readOnly is kept by the caller's contract).</summary>
 		public PublishedItem(ItemView view, bool readOnly) {
 			foreach (string name in view.Item.nO()) {
-				yc(name, view.Item.GetAttribute(name));
+				ReplaceAttribute(name, view.Item.GetAttribute(name));
 			}
 		}
 
@@ -250,7 +250,7 @@ namespace ceo190K {
 	}
 
 	/// <summary>
-	/// The response view of an item: Q reads a value, yc sets one, x counts the values of a name
+	/// The response view of an item: Q reads a value, ReplaceAttribute sets one, x counts the values of a name
 	/// (name or name#1..n), u lists the names that match a '*' pattern or else the values of a name.
 	/// </summary>
 	internal class ItemView {
@@ -265,7 +265,7 @@ namespace ceo190K {
 			foreach (string name in row.Index.Keys()) {
 				int place = Convert.ToInt32(row.Index.Get(name));
 				object value = place < row.Values.Count ? row.Values[place] : null;
-				item.yc(prefix + name, value == null ? null : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
+				item.ReplaceAttribute(prefix + name, value == null ? null : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
 			}
 		}
 		internal OperationItem Item {
@@ -274,8 +274,8 @@ namespace ceo190K {
 		public string Q(string name) {
 			return item.GetAttribute(name);
 		}
-		public void yc(string name, string value) {
-			item.yc(name, value);
+		public void ReplaceAttribute(string name, string value) {
+			item.ReplaceAttribute(name, value);
 		}
 		public int x(string name) {
 			int count = item.ns(name);

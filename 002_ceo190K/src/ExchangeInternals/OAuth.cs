@@ -22,10 +22,10 @@ namespace ceo190K {
 		/// OAuthClientSecret, else the given defaults; a default callback URL fills an empty one.
 		/// </summary>
 		internal static void z(IDataConnection connection, OperationItem outputs, string defaultClientId, string defaultClientSecret, string defaultCallbackUrl) {
-			outputs.yc("client_id", AL.DefaultIfEmpty(connection.GetConnectionProperty("OAuthClientId"), defaultClientId ?? ""));
-			outputs.yc("client_secret", AL.DefaultIfEmpty(connection.GetConnectionProperty("OAuthClientSecret"), defaultClientSecret ?? ""));
+			outputs.ReplaceAttribute("client_id", AL.DefaultIfEmpty(connection.GetConnectionProperty("OAuthClientId"), defaultClientId ?? ""));
+			outputs.ReplaceAttribute("client_secret", AL.DefaultIfEmpty(connection.GetConnectionProperty("OAuthClientSecret"), defaultClientSecret ?? ""));
 			if (AL.IsNullOrEmpty(outputs.GetAttribute("callbackurl")) && !AL.IsNullOrEmpty(defaultCallbackUrl)) {
-				outputs.yc("callbackurl", defaultCallbackUrl);
+				outputs.ReplaceAttribute("callbackurl", defaultCallbackUrl);
 			}
 		}
 	}

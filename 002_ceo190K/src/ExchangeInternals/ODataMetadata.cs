@@ -177,14 +177,14 @@ namespace ceo190K {
 			if (!AL.IsNullOrEmpty(input.GetAttribute("OAuthRefreshToken")) && !AL.IsNullOrEmpty(input.GetAttribute("OAuthAccessTokenUrl"))) {
 				OperationItem grant = new OperationItem();
 				AL.CopyAttributes(input, grant, true);
-				grant.yc("granttype", "REFRESH");
-				grant.yc("client_id", input.GetAttribute("OAuthClientId"));
-				grant.yc("client_secret", input.GetAttribute("OAuthClientSecret"));
+				grant.ReplaceAttribute("granttype", "REFRESH");
+				grant.ReplaceAttribute("client_id", input.GetAttribute("OAuthClientId"));
+				grant.ReplaceAttribute("client_secret", input.GetAttribute("OAuthClientSecret"));
 				OperationContext context = new OperationContext(grant);
 				new OAuthAccessTokenOperation().R(context);
 				OperationItem[] token = context.Published();
 				if (token.Length > 0) {
-					input.yc("oauthaccesstoken", token[0].GetAttribute("OAuthAccessToken"));
+					input.ReplaceAttribute("oauthaccesstoken", token[0].GetAttribute("OAuthAccessToken"));
 				}
 			}
 		}

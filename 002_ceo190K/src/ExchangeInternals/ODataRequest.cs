@@ -142,7 +142,7 @@ namespace ceo190K {
 				output.nz((ObjectList)row.nt());
 			} else {
 				foreach (string name in row.nO()) {
-					output.yc(name, row.GetAttribute(name));
+					output.ReplaceAttribute(name, row.GetAttribute(name));
 				}
 			}
 			OrderedNameMap places = (OrderedNameMap)output.nc();

@@ -283,7 +283,7 @@ namespace ceo190K {
 	internal static class OAuthSigner {
 		public static void I(OperationItem settings) {
 			if (AL.IsNullOrEmpty(settings.GetAttribute("oauthaccesstoken")) && !AL.IsNullOrEmpty(settings.GetAttribute("token"))) {
-				settings.yc("oauthaccesstoken", settings.GetAttribute("token"));
+				settings.ReplaceAttribute("oauthaccesstoken", settings.GetAttribute("token"));
 			}
 		}
 

@@ -81,8 +81,8 @@ namespace ceo190K {
 			}
 			string changeKey = U.j();
 			foreach (string itemId in AL.Split(itemIds, true, ',')) {
-				r.yc("itemid", itemId);
-				r.yc("itemchangekey", AL.IsNullOrEmpty(changeKey) ? this.j(base.c, itemId) : changeKey);
+				r.ReplaceAttribute("itemid", itemId);
+				r.ReplaceAttribute("itemchangekey", AL.IsNullOrEmpty(changeKey) ? this.j(base.c, itemId) : changeKey);
 				context.ci(new DeleteItemOperation(), r, this);
 			}
 		}

@@ -251,7 +251,7 @@ namespace ceo190K {
 		public static void CopyAttributes(OperationItem source, OperationItem target, bool overwrite) {
 			foreach (string name in source.nO()) {
 				if (overwrite || IsNullOrEmpty(target.GetAttribute(name))) {
-					target.yc(name, source.GetAttribute(name));
+					target.ReplaceAttribute(name, source.GetAttribute(name));
 				}
 			}
 		}

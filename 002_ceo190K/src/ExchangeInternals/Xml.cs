@@ -118,10 +118,10 @@ namespace ceo190K {
 			if (values.Count == 0) {
 				return;
 			}
-			item.yc(name, values[0]);
+			item.ReplaceAttribute(name, values[0]);
 			if (allOccurrences && values.Count > 1) {
 				for (int i = 0; i < values.Count; i++) {
-					item.yc(name + "#" + (i + 1), values[i]);
+					item.ReplaceAttribute(name + "#" + (i + 1), values[i]);
 				}
 			}
 		}
@@ -142,7 +142,7 @@ namespace ceo190K {
 				seen[childPath] = ++count;
 				foreach (XmlAttribute attribute in childElement.Attributes) {
 					if (attribute.Prefix != "xmlns" && attribute.LocalName != "xmlns") {
-						item.yc(name + "@" + attribute.LocalName.ToLowerInvariant(), attribute.Value);
+						item.ReplaceAttribute(name + "@" + attribute.LocalName.ToLowerInvariant(), attribute.Value);
 					}
 				}
 				bool leaf = true;
@@ -153,13 +153,13 @@ namespace ceo190K {
 				}
 				if (leaf) {
 					if (count == 1) {
-						item.yc(name, childElement.InnerText);
+						item.ReplaceAttribute(name, childElement.InnerText);
 					}
 					else if (allOccurrences) {
 						if (count == 2) {
-							item.yc(name + "#1", item.GetAttribute(name));
+							item.ReplaceAttribute(name + "#1", item.GetAttribute(name));
 						}
-						item.yc(name + "#" + count, childElement.InnerText);
+						item.ReplaceAttribute(name + "#" + count, childElement.InnerText);
 					}
 				}
 				else if (count == 1) {

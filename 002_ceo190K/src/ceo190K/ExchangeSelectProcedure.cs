@@ -664,14 +664,14 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 				int typeIndex=recurrenceTypes.ToLower().IndexOf(first);
 				int durationIndex=recurrenceDurations.ToLower().IndexOf(second);
 				
-				response.yc("ews:Recurrence_Type",StringHelpers.Substring(recurrenceTypes,typeIndex,typeIndex+first.Length));
-				response.yc("ews:Recurrence_Duration",StringHelpers.Substring(recurrenceDurations,durationIndex,durationIndex+second.Length));
+				response.ReplaceAttribute("ews:Recurrence_Type",StringHelpers.Substring(recurrenceTypes,typeIndex,typeIndex+first.Length));
+				response.ReplaceAttribute("ews:Recurrence_Duration",StringHelpers.Substring(recurrenceDurations,durationIndex,durationIndex+second.Length));
 			}else if(recurrenceTypes.ToLower().IndexOf(second)>-1 && recurrenceDurations.ToLower().IndexOf(first)>-1){
 				int typeIndex=recurrenceTypes.ToLower().IndexOf(second);
 				int durationIndex=recurrenceDurations.ToLower().IndexOf(first);
 				
-				response.yc("ews:Recurrence_Type",StringHelpers.Substring(recurrenceTypes,typeIndex,typeIndex+second.Length));
-				response.yc("ews:Recurrence_Duration",StringHelpers.Substring(recurrenceDurations,durationIndex,durationIndex+first.Length));
+				response.ReplaceAttribute("ews:Recurrence_Type",StringHelpers.Substring(recurrenceTypes,typeIndex,typeIndex+second.Length));
+				response.ReplaceAttribute("ews:Recurrence_Duration",StringHelpers.Substring(recurrenceDurations,durationIndex,durationIndex+first.Length));
 			}
     }
 		
@@ -698,7 +698,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 		//last parentfoldername
 		string parentFolderName=response.Q("parentfoldername");
 		if(!AL.IsNullOrEmpty(parentFolderName)){
-			response.yc("ews:ParentFolderName",parentFolderName);
+			response.ReplaceAttribute("ews:ParentFolderName",parentFolderName);
 		}
 		
     //add the processed row

@@ -340,8 +340,8 @@ namespace ceo190K
 			// Set the args for each of the attendees which is then looped through in the request template
 			for (int i = 0; i < _aAttendees.Size(); i++)
 			{
-				r.yc("name#" + (i + 1), _aAttendees.Get(i).GetName());
-				r.yc("emailaddress#" + (i + 1), _aAttendees.Get(i).GetEmailAddress());
+				r.ReplaceAttribute("name#" + (i + 1), _aAttendees.Get(i).GetName());
+				r.ReplaceAttribute("emailaddress#" + (i + 1), _aAttendees.Get(i).GetEmailAddress());
 			}
 
             _oRequest.ci(new UpdateItemOperation(), r, this);
