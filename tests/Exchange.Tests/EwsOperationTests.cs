@@ -16,14 +16,14 @@ namespace Exchange.Tests {
 
 		private static OperationItem Input(string server) {
 			OperationItem input = new OperationItem();
-			input.yh("server", server);
-			input.yh("authscheme", "NONE");
-			input.yh("platform", "Exchange2013");
-			input.yh("foldername", "calendar");
-			input.yh("select", "*");
-			input.yh("fieldname#", "Subject");
-			input.yh("fielduri#", "item:Subject");
-			input.yh("fieldindex#", "");
+			input.SetAttribute("server", server);
+			input.SetAttribute("authscheme", "NONE");
+			input.SetAttribute("platform", "Exchange2013");
+			input.SetAttribute("foldername", "calendar");
+			input.SetAttribute("select", "*");
+			input.SetAttribute("fieldname#", "Subject");
+			input.SetAttribute("fielduri#", "item:Subject");
+			input.SetAttribute("fieldindex#", "");
 			return input;
 		}
 
@@ -31,7 +31,7 @@ namespace Exchange.Tests {
 		public void FindItemSendsTheRestrictionAndReadsEachCalendarItem() {
 			using (LocalEws ews = new LocalEws(request => FindItemResponse)) {
 				OperationItem input = Input(ews.Url);
-				input.yh("filter", "<t:IsEqualTo><t:FieldURI FieldURI=\"calendar:IsRecurring\" /><t:FieldURIOrConstant><t:Constant Value=\"true\" /></t:FieldURIOrConstant></t:IsEqualTo>");
+				input.SetAttribute("filter", "<t:IsEqualTo><t:FieldURI FieldURI=\"calendar:IsRecurring\" /><t:FieldURIOrConstant><t:Constant Value=\"true\" /></t:FieldURIOrConstant></t:IsEqualTo>");
 				OperationItem[] rows = new OperationContext(new OperationItem()).Ug(new FindItemOperation(), input);
 
 				Assert.Contains("<m:FindItem Traversal=\"Shallow\">", ews.LastRequest);
@@ -64,8 +64,8 @@ namespace Exchange.Tests {
 				"</m:ResponseMessages></m:SendItemResponse></s:Body></s:Envelope>";
 			using (LocalEws ews = new LocalEws(request => reply)) {
 				OperationItem input = Input(ews.Url);
-				input.yh("itemid", "AAA1");
-				input.yh("itemchangekey", "CK1");
+				input.SetAttribute("itemid", "AAA1");
+				input.SetAttribute("itemchangekey", "CK1");
 				OperationItem[] rows = new OperationContext(new OperationItem()).Ug(new ExchangeSendItem(), input);
 
 				Assert.Contains("<m:SendItem SaveItemToFolder=\"true\">", ews.LastRequest);

@@ -47,11 +47,11 @@ namespace Exchange.Tests {
 			connection.SetConnectionProperty("server", ews.Url);
 			connection.SetConnectionProperty("pagesize", "1000");
 			OperationItem input = new OperationItem();
-			input.yh("server", ews.Url);
-			input.yh("authscheme", "NONE");
-			input.yh("platform", "Exchange2013");
+			input.SetAttribute("server", ews.Url);
+			input.SetAttribute("authscheme", "NONE");
+			input.SetAttribute("platform", "Exchange2013");
 			if (itemId != null) {
-				input.yh("ItemId", itemId);
+				input.SetAttribute("ItemId", itemId);
 			}
 			AL.CopyAttributes(inputs, input, true);
 			OperationContext context = new OperationContext(input);
@@ -192,8 +192,8 @@ namespace Exchange.Tests {
 				return Reply("UpdateFolder", "<m:Folders><t:Folder><t:FolderId Id=\"F1\" ChangeKey=\"CKG\"/></t:Folder></m:Folders>");
 			})) {
 				OperationItem inputs = new OperationItem();
-				inputs.yh("operationname", "ewsUpdateFolder");
-				inputs.yh("FolderId", "F1");
+				inputs.SetAttribute("operationname", "ewsUpdateFolder");
+				inputs.SetAttribute("FolderId", "F1");
 				OperationItem[] rows = Run(new ExchangeBaseOperation(), ews, "UPDATE [Folders] SET DisplayName = 'Archive 2' WHERE FolderId = 'F1'", null, inputs);
 
 				Assert.Contains("<m:UpdateFolder", requests[1]);
@@ -215,8 +215,8 @@ namespace Exchange.Tests {
 				return Reply("UpdateItem", "<m:Items><t:CalendarItem><t:ItemId Id=\"AAA2\" ChangeKey=\"CK3\"/></t:CalendarItem></m:Items>");
 			})) {
 				OperationItem inputs = new OperationItem();
-				inputs.yh("name", "Bob");
-				inputs.yh("emailaddress", "bob@example.test");
+				inputs.SetAttribute("name", "Bob");
+				inputs.SetAttribute("emailaddress", "bob@example.test");
 				OperationItem[] rows = Run(new OperationEWSAddAttendee(), ews, "INSERT INTO [Calendar_RequiredAttendees] (ItemId, Name, EmailAddress) VALUES ('AAA2', 'Bob', 'bob@example.test')", "AAA2", inputs);
 
 				string update = requests[requests.Count - 1];

@@ -100,10 +100,10 @@ namespace ceo190K {
 			request.ReplaceAttribute("foldername", table.ToLower());
 			request.ReplaceAttribute("itemid", itemId);
 			request.ReplaceAttribute("select", "ChangeKey");
-			request.yh("fieldname#", "ChangeKey");
-			request.yh("fieldotherxpath#", N(table) + "/ItemId@ChangeKey");
-			request.yh("fielduri#", "item:ItemId");
-			request.yh("fieldindex#", "");
+			request.SetAttribute("fieldname#", "ChangeKey");
+			request.SetAttribute("fieldotherxpath#", N(table) + "/ItemId@ChangeKey");
+			request.SetAttribute("fielduri#", "item:ItemId");
+			request.SetAttribute("fieldindex#", "");
 			foreach (OperationItem item in w.Ug(new GetItemOperation(), request)) {
 				if (!AL.IsNullOrEmpty(item.GetAttribute("ews:ChangeKey"))) {
 					return item.GetAttribute("ews:ChangeKey");
@@ -118,8 +118,8 @@ namespace ceo190K {
 			AL.CopyAttributes(r, request, true);
 			request.ReplaceAttribute("foldername", table.ToLower());
 			request.ReplaceAttribute("folderid", folderId);
-			request.yh("fieldname#", "FolderChangeKey");
-			request.yh("fieldotherxpath#", "/Folders/Folder/FolderId@ChangeKey");
+			request.SetAttribute("fieldname#", "FolderChangeKey");
+			request.SetAttribute("fieldotherxpath#", "/Folders/Folder/FolderId@ChangeKey");
 			foreach (OperationItem item in w.Ug(new GetFolderOperation(), request)) {
 				if (!AL.IsNullOrEmpty(item.GetAttribute("ews:FolderChangeKey"))) {
 					return item.GetAttribute("ews:FolderChangeKey");

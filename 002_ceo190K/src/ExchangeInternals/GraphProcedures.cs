@@ -32,7 +32,7 @@ namespace ceo190K {
 			ddq = translator;
 			v = ddr = translator.B();
 			dds = AL.DefaultIfEmpty(translator.W(), "entityhref");
-			w.yh("format", "JSON");
+			w.SetAttribute("format", "JSON");
 			dde = "4.0";
 			T(h);
 		}
@@ -56,8 +56,8 @@ namespace ceo190K {
 			if (query.GetStatement().GetCriteria() != null) {
 				t.p(query.GetStatement().GetCriteria());
 			}
-			w.yh("format", "JSON");
-			w.yh("odataversion", "4.0");
+			w.SetAttribute("format", "JSON");
+			w.SetAttribute("odataversion", "4.0");
 			Properties(query);
 			ODataService service = new ODataService(new OperationContext(w, this));
 			service.yf("4.0");
@@ -109,22 +109,22 @@ namespace ceo190K {
 				entitySet = url.Substring(url.LastIndexOf('/') + 1);
 				url = url.Substring(0, url.LastIndexOf('/') + 1);
 			}
-			w.yh("url", url);
-			w.yh("entityset", entitySet);
+			w.SetAttribute("url", url);
+			w.SetAttribute("entityset", entitySet);
 			service.D("POST");
 		}
 	}
 
 	internal class GraphUpdateProcedure : GraphWriteProcedure {
 		protected override void Send(ODataService service) {
-			w.yh("id", t.B());
+			w.SetAttribute("id", t.B());
 			service.Q("PATCH");
 		}
 	}
 
 	internal class GraphDeleteProcedure : GraphWriteProcedure {
 		protected override void Send(ODataService service) {
-			w.yh("id", t.B());
+			w.SetAttribute("id", t.B());
 			service.W("DELETE");
 			dcy.Ul("@affectedrows", "1");
 			dcy.qP();

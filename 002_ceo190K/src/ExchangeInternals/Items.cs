@@ -45,7 +45,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>Sets an attribute; a name ending in '#' appends an indexed value.</summary>
-		public void yh(string name, string value) {
+		public void SetAttribute(string name, string value) {
 			if (name.EndsWith("#")) {
 				string baseName = name.Substring(0, name.Length - 1);
 				ReplaceAttribute(baseName + "#" + (ns(baseName) + 1), value);
@@ -64,7 +64,7 @@ namespace ceo190K {
 
 		/// <summary>Adds one more indexed value under name.</summary>
 		public void yq(string name, string value) {
-			yh(name + "#", value);
+			SetAttribute(name + "#", value);
 		}
 
 		/// <summary>The count of indexed values name#1..name#n.</summary>
@@ -175,7 +175,7 @@ namespace ceo190K {
 			return new OperationItem();
 		}
 		public void Ul(string name, string value) {
-			current.yh(name, value);
+			current.SetAttribute(name, value);
 		}
 		/// <summary>A path an operation names, with its environment variables expanded, as a full path.</summary>
 		public string nF(string path) {

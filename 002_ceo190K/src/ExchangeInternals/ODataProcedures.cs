@@ -21,13 +21,13 @@ namespace ceo190K {
 
 		public void K(OperationContext context) {
 			allowResourceUrl = ddd.eP("AllowResourceUrl", allowResourceUrl);
-			w.yh("allowresourceurl", allowResourceUrl.ToString());
+			w.SetAttribute("allowresourceurl", allowResourceUrl.ToString());
 			useSimpleNames = ddd.eP("UseSimpleNames", false);
 			entityBaseUrl = w.GetAttribute("url");
 			if (!AL.IsNullOrEmpty(entityBaseUrl) && !entityBaseUrl.EndsWith("/")) {
 				entityBaseUrl += "/";
 			}
-			w.yh("addHeadersToOutput", "true");
+			w.SetAttribute("addHeadersToOutput", "true");
 			if (ddl && AL.IsNullOrEmpty(ddd.GetConnectionProperty("_sapcsrftoken"))) {
 				w.yq("header:name", "X-CSRF-Token");
 				w.yq("header:value", "Fetch");

@@ -42,11 +42,11 @@ namespace ceo190K {
 			if (!AL.IsNullOrEmpty(ddd.GetConnectionProperty("DateTimeOffsetFormat"))) dateTimeOffsetFormat = ddd.GetConnectionProperty("DateTimeOffsetFormat");
 			if (!AL.IsNullOrEmpty(ddd.GetConnectionProperty("ServerTimeZone"))) {
 				ddg = ddd.GetConnectionProperty("ServerTimeZone");
-				w.yh("convertToTimezone", ddg);
+				w.SetAttribute("convertToTimezone", ddg);
 			}
-			w.yh("datetimeoffsetformat", dateTimeOffsetFormat);
-			w.yh("datetimeformat", dateTimeFormat);
-			w.yh("dateformat", dateFormat);
+			w.SetAttribute("datetimeoffsetformat", dateTimeOffsetFormat);
+			w.SetAttribute("datetimeformat", dateTimeFormat);
+			w.SetAttribute("dateformat", dateFormat);
 			if (AL.IsNullOrEmpty(X)) {
 				X = ddd.GetConnectionProperty("Url") ?? "";
 				if (X.Length > 0 && !X.EndsWith("/")) {
@@ -80,14 +80,14 @@ namespace ceo190K {
 		}
 
 		protected internal void S(OperationItem state) {
-			state.yh("odataversion", GetODataVersion());
+			state.SetAttribute("odataversion", GetODataVersion());
 		}
 
 		/// <summary>The format of the table (other:ContentType), when it names one.</summary>
 		protected internal void T(OperationItem state, TableInfo table) {
 			string format = AL.DefaultIfEmpty(ddd.GetConnectionProperty("Format"), table == null ? "" : table.GetExtraInfo("other:ContentType"));
 			if (!AL.IsNullOrEmpty(format)) {
-				state.yh("format", format);
+				state.SetAttribute("format", format);
 			}
 		}
 

@@ -12,8 +12,8 @@ namespace ceo190K {
 		public void R(OperationContext connection) {
 			context = connection;
 			B(context, true);
-			r.yh("url", context.nU("server"));
-			r.yh("foldername", base.c.ToLower());
+			r.SetAttribute("url", context.nU("server"));
+			r.SetAttribute("foldername", base.c.ToLower());
 
 			string inserts = U.p();
 			if (AL.IsNullOrEmpty(inserts) || inserts.Equals("|")) {
@@ -26,16 +26,16 @@ namespace ceo190K {
 				if (index > -1) {
 					string xpath = column.GetExtraInfo("other:XPath");
 					xpath = AL.IsNullOrEmpty(xpath) ? ExchangeProcedureBase.N(base.c) + "/" + names[index] : xpath;
-					r.yh("fieldotherxpath#", xpath);
-					r.yh("fieldotherindex#", AL.DefaultIfEmpty(column.GetExtraInfo("other:FieldIndex"), ""));
-					r.yh("fieldname#", names[index]);
-					r.yh("fieldvalue#", values[index]);
+					r.SetAttribute("fieldotherxpath#", xpath);
+					r.SetAttribute("fieldotherindex#", AL.DefaultIfEmpty(column.GetExtraInfo("other:FieldIndex"), ""));
+					r.SetAttribute("fieldname#", names[index]);
+					r.SetAttribute("fieldvalue#", values[index]);
 				}
 			}
 			// A ParentFolderId among the values names the folder the item is created in.
 			string parentFolderId = U.G();
 			if (!AL.IsNullOrEmpty(parentFolderId)) {
-				r.yh("folderid", parentFolderId);
+				r.SetAttribute("folderid", parentFolderId);
 			}
 			e.Clear();
 			context.ci(new CreateItemOperation(), r, this);
@@ -69,8 +69,8 @@ namespace ceo190K {
 		public void R(OperationContext connection) {
 			context = connection;
 			B(context, true);
-			r.yh("url", context.nU("server"));
-			r.yh("foldername", base.c.ToLower());
+			r.SetAttribute("url", context.nU("server"));
+			r.SetAttribute("foldername", base.c.ToLower());
 
 			string itemIds = context.nU("ItemId");
 			if (AL.IsNullOrEmpty(itemIds)) {

@@ -551,14 +551,14 @@ namespace ceo190K
 									if (text.Equals("start"))
 									{
 										this.hasCalendarStart = true;
-										if (this.hasCalendarEnd) restriction.yh("UseCalendarView", "true");
-										restriction.yh("CalendarStartValue", value);
+										if (this.hasCalendarEnd) restriction.SetAttribute("UseCalendarView", "true");
+										restriction.SetAttribute("CalendarStartValue", value);
 									}
 									else if (text.Equals("end"))
 									{
 										this.hasCalendarEnd = true;
-										if (this.hasCalendarStart) restriction.yh("UseCalendarView", "true");
-										restriction.yh("CalendarEndValue", value);
+										if (this.hasCalendarStart) restriction.SetAttribute("UseCalendarView", "true");
+										restriction.SetAttribute("CalendarEndValue", value);
 									}
 								}
 								if (this.hasCalendarStart && this.hasCalendarEnd)

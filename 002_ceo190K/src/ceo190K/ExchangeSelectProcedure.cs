@@ -58,7 +58,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     else if(AL.EqualsIgnoreCase(y.GetConnectionProperty("BodyType"),"text")){bodytype="Text";}
     else if(AL.EqualsIgnoreCase(y.GetConnectionProperty("BodyType"),"best")){bodytype="Best";}
     
-    r.yh("bodytype",bodytype); 
+    r.SetAttribute("bodytype",bodytype); 
         
 		string filter=base.U.B(r);
     string sortorder=base.U.u();
@@ -110,7 +110,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     // Find-folder keeps parentfoldername so that all folders are searched. Every other operation
     // clears it.
     if(!operation.Equals(findFolderOperation)){//no need for this if we are doing a find folders, get them all
-      r.yh("parentfoldername","");//we cannot do a multiple select and specify the parentfoldername, meaning that the default (inbox) folder may be returned
+      r.SetAttribute("parentfoldername","");//we cannot do a multiple select and specify the parentfoldername, meaning that the default (inbox) folder may be returned
     }
     
     //if the operation is still empty, doing a getItem is pointless as you do not communicate the folder
@@ -120,7 +120,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 
     //cache the parent folder id to ensure that folders match filters
     parentfolderid=base.U.G();
-    r.yh("parentfolderid", parentfolderid);
+    r.SetAttribute("parentfolderid", parentfolderid);
 		
     //limits
 		int nextpage=0;
@@ -128,8 +128,8 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 		bool NextPageAlreadySpecified=false;
     
 		OperationItem referenceschema=context.qJ();
-		referenceschema.yh("query:table", base.c); 
-		referenceschema.yh("connectionobject",y.GetConnectionProperty("connectionobject"));
+		referenceschema.SetAttribute("query:table", base.c); 
+		referenceschema.SetAttribute("connectionobject",y.GetConnectionProperty("connectionobject"));
 		
     //build the cell names and values that are required
     foreach(ColumnInfo column in djh.A()){
@@ -172,13 +172,13 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 			  string[] rec_types=AL.Split(recurrenceTypes,",");//we do this seperately because the rec type is determined from a set of column names, and can grow and shrink
 			  foreach(string recType in rec_types){
 		      if(AL.EqualsIgnoreCase(val_column,"Recurrence_Interval")){
-            r.yh("fieldname#",recType+"_"+val_column);
+            r.SetAttribute("fieldname#",recType+"_"+val_column);
 					}else{
-            r.yh("fieldname#",val_column);
+            r.SetAttribute("fieldname#",val_column);
 					}
-            r.yh("fieldotherxpath#",val_xpath.Replace("{rec_type}",recType));
-            r.yh("fielduri#",val_uri);
-            r.yh("fieldindex#",val_index);
+            r.SetAttribute("fieldotherxpath#",val_xpath.Replace("{rec_type}",recType));
+            r.SetAttribute("fielduri#",val_uri);
+            r.SetAttribute("fieldindex#",val_index);
             // The xpath index key keeps the literal {rec_type} placeholder, so all the type copies
             // collapse into a single index entry.
             xpathIndex.Put(val_xpath.Replace("{key}","/"+val_index).ToLower(),val_column.ToLower());
@@ -188,40 +188,40 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 			  string[] rec_durs=AL.Split(recurrenceDurations,",");//we do this seperately because the rec type is determined from a set of column names, and can grow and shrink
 			  foreach(string recDur in rec_durs){
 		      if(AL.EqualsIgnoreCase(val_column,"Recurrence_StartDate")){
-            r.yh("fieldname#",recDur+"_"+val_column);
+            r.SetAttribute("fieldname#",recDur+"_"+val_column);
 					}else{
-            r.yh("fieldname#",val_column);
+            r.SetAttribute("fieldname#",val_column);
 					}
-            r.yh("fieldotherxpath#",val_xpath.Replace("{rec_dur}",recDur));
-            r.yh("fielduri#",val_uri);
-            r.yh("fieldindex#",val_index);
+            r.SetAttribute("fieldotherxpath#",val_xpath.Replace("{rec_dur}",recDur));
+            r.SetAttribute("fielduri#",val_uri);
+            r.SetAttribute("fieldindex#",val_index);
             xpathIndex.Put(val_xpath.Replace("{key}","/"+val_index).ToLower(),val_column.ToLower());
 			  }
 			
 			}else{
-        r.yh("fieldname#",val_column);
-        r.yh("fieldotherxpath#",val_xpath);
-        r.yh("fielduri#",val_uri);
-        r.yh("fieldindex#",val_index);
+        r.SetAttribute("fieldname#",val_column);
+        r.SetAttribute("fieldotherxpath#",val_xpath);
+        r.SetAttribute("fielduri#",val_uri);
+        r.SetAttribute("fieldindex#",val_index);
         xpathIndex.Put(val_xpath.Replace("{key}","/"+val_index).ToLower(),val_column.ToLower());
 			}
 			}
     }
     
     if(!AL.IsNullOrEmpty(filter)){
-      r.yh("filter",filter);
+      r.SetAttribute("filter",filter);
     }
     if(!AL.IsNullOrEmpty(sortorder)){
-      r.yh("sortorder",sortorder);
+      r.SetAttribute("sortorder",sortorder);
     }
     if(limit>0){
-      r.yh("limit",limit+"");
+      r.SetAttribute("limit",limit+"");
     }
     if(!AL.IsNullOrEmpty(select)){
-      r.yh("select",select);
+      r.SetAttribute("select",select);
     }
-    r.yh("url",context.nU("server"));
-    r.yh("foldername", base.c.ToLower());
+    r.SetAttribute("url",context.nU("server"));
+    r.SetAttribute("foldername", base.c.ToLower());
     
     
     //if a item id is already specified (i.e. select * FROM Appointments WHERE ItemID = 'xxx' execute only that operation and return the result
@@ -251,15 +251,15 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
       
       rowIndex=AL.ParseInt(next[1], -1);
       NextPageAlreadySpecified=AL.ParseBool(next[2],operation.Equals(getItemOperation));
-      r.yh("nextpage", rowIndex+"");
+      r.SetAttribute("nextpage", rowIndex+"");
       
       if(includeContent && next.Length>3){//we only have this information where we lie on the services to do it so a findfolders op
         this.page=AL.ToInt(next[3]);
         // In content mode the offset sent is derived from the page number: page 2 gives 250.
-        r.yh("nextpage", (maxPageSize*(this.page-1))+"");
+        r.SetAttribute("nextpage", (maxPageSize*(this.page-1))+"");
       }else{
        //this is set by the caller, and is really used by the execute loop to exit the loop - however this needs to be persisted to the next request - even though this value should be what we are going to retrieve anyway 
-        r.yh("nextpage", rowIndex+"");
+        r.SetAttribute("nextpage", rowIndex+"");
       }
     }
     
@@ -272,7 +272,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
         }else{
           pageSize=maxPageSize;
       }
-      r.yh("pagesize",pageSize+"");
+      r.SetAttribute("pagesize",pageSize+"");
     }else if(!AL.IsNullOrEmpty(y.GetConnectionProperty("pagesize"))){
       pageSize=AL.ToInt(y.GetConnectionProperty("pagesize"));
       // With limit 100, pagesize 40 and rowIndex 80, pageSize becomes 20, so the request stops
@@ -282,7 +282,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
       }else if(nextpage>0 && (rowIndex+pageSize)>nextpage){
         pageSize=(nextpage-rowIndex);
       }
-      r.yh("pagesize",pageSize+"");
+      r.SetAttribute("pagesize",pageSize+"");
     }
 		
     // Nothing is requested when the previous pass finished, the limit is reached, or the computed
@@ -307,7 +307,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 		bool calendarview_support=false;
     //a specific item is specified - do the operation directly here
     if(operation.Equals(getItemOperation)){
-			r.yh("ItemId",itemid);
+			r.SetAttribute("ItemId",itemid);
       context.ci(new GetItemOperation(),r,this);
 		}else if(operation.Equals(findItemOperation)){
 
@@ -576,7 +576,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
   private string FindItemIds(){
     OperationItem request=context.qJ();
     AL.CopyAttributes(r, request,false);//we must specify a selection list
-    request.yh("select", "itemid");
+    request.SetAttribute("select", "itemid");
 		OperationItem[] results=context.Ug(new FindItemOperation(),request);
     
     totalItemsInView=AL.ToInt(results[0].GetAttribute("totalitemsinview"));
@@ -678,20 +678,20 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 		if(result.nJ("*:*_recurrence_interval").Length>0){
 			string name=result.nJ("*:*_interval")[0];
 			if(!AL.IsNullOrEmpty(name)){
-				result.yh("ews:Recurrence_Interval",result.GetAttribute(name));
+				result.SetAttribute("ews:Recurrence_Interval",result.GetAttribute(name));
 				// The type name is the element name with the 4-character prefix and the
 				// 20-character "_recurrence_interval" suffix removed.
-				result.yh("ews:Recurrence_Type",StringHelpers.Substring(name, 4, name.Length-20));
+				result.SetAttribute("ews:Recurrence_Type",StringHelpers.Substring(name, 4, name.Length-20));
 			}
 		}
 		
 		if(result.nJ("*:*_recurrence_startdate").Length>0){
 			string name=result.nJ("*:*_recurrence_startdate")[0];
 			if(!AL.IsNullOrEmpty(name)){
-				result.yh("ews:Recurrence_StartDate",result.GetAttribute(name));
+				result.SetAttribute("ews:Recurrence_StartDate",result.GetAttribute(name));
 				// This uses the same trimming as the interval above, with the 21-character
 				// "_recurrence_startdate" suffix.
-				result.yh("ews:Recurrence_Duration",StringHelpers.Substring(name, 4, name.Length-21));
+				result.SetAttribute("ews:Recurrence_Duration",StringHelpers.Substring(name, 4, name.Length-21));
 			}
 		}
 

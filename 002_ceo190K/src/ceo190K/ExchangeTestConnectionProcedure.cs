@@ -15,10 +15,10 @@ internal class ExchangeTestConnectionProcedure:ExchangeProcedureBase, IOperation
     string folder = "inbox";//we use the schema 'view' query to build the cache
   	int limit=1;
     string select="*";//get everything from the respose
-  	r.yh("url", connection.nU("server"));
-  	r.yh("limit", limit+"");
-    r.yh("foldername",folder); 
-    r.yh("select",select); 
+  	r.SetAttribute("url", connection.nU("server"));
+  	r.SetAttribute("limit", limit+"");
+    r.SetAttribute("foldername",folder); 
+    r.SetAttribute("select",select); 
     
     e.Clear();
     connection.ci(new FindItemOperation(),r,this);

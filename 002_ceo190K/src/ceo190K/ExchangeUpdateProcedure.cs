@@ -12,12 +12,12 @@ internal class ExchangeUpdateProcedure:ExchangeProcedureBase, IOperation,IItemSi
     context=connection;
     B(context,true);
 		OperationItem referenceSchema=context.qJ();
-		referenceSchema.yh("query:table", base.c); 
-		referenceSchema.yh("connectionobject",y.GetConnectionProperty("connectionobject"));
+		referenceSchema.SetAttribute("query:table", base.c); 
+		referenceSchema.SetAttribute("connectionobject",y.GetConnectionProperty("connectionobject"));
 		
-    r.yh("url",context.nU("server"));
-    r.yh("foldername", base.c.ToLower());
-    r.yh("itemid",context.nU("ItemId"));
+    r.SetAttribute("url",context.nU("server"));
+    r.SetAttribute("foldername", base.c.ToLower());
+    r.SetAttribute("itemid",context.nU("ItemId"));
     
     string changeKey=U.j();//chanageKey
     if(AL.IsNullOrEmpty(changeKey)){
@@ -25,7 +25,7 @@ internal class ExchangeUpdateProcedure:ExchangeProcedureBase, IOperation,IItemSi
       // it.
       changeKey=this.j(base.c,context.nU("ItemId"));
     }
-    r.yh("itemchangekey",changeKey);
+    r.SetAttribute("itemchangekey",changeKey);
     
     string updates=U.m();
     if(AL.IsNullOrEmpty(updates)){
@@ -48,11 +48,11 @@ internal class ExchangeUpdateProcedure:ExchangeProcedureBase, IOperation,IItemSi
 	 	      xpath=xpath.Replace("#","");
 	      }
 	      xpath=AL.IsNullOrEmpty(xpath)?ExchangeProcedureBase.N(base.c)+"/"+names[index]:xpath;
-		    r.yh("fieldotherxpath#",xpath);
-		    r.yh("fieldotherindex#",AL.DefaultIfEmpty(column.GetExtraInfo("other:FieldIndex"),""));
-		    r.yh("fieldotheruri#",column.GetExtraInfo("other:FieldURI"));
-        r.yh("fieldname#",names[index]);
-        r.yh("fieldvalue#",values[index]);
+		    r.SetAttribute("fieldotherxpath#",xpath);
+		    r.SetAttribute("fieldotherindex#",AL.DefaultIfEmpty(column.GetExtraInfo("other:FieldIndex"),""));
+		    r.SetAttribute("fieldotheruri#",column.GetExtraInfo("other:FieldURI"));
+        r.SetAttribute("fieldname#",names[index]);
+        r.SetAttribute("fieldvalue#",values[index]);
       }
     }
     

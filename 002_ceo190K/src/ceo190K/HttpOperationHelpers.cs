@@ -82,7 +82,7 @@ namespace ceo190K {
 			bool pooled = settings.ns("connectionpoolkey") > 0;
 			if (!pooled) {
 				settings = context.qJ();
-				settings.yh("connectionpoolkey", "HttpOps");
+				settings.SetAttribute("connectionpoolkey", "HttpOps");
 				settings.nR(context.qa());
 			}
 

@@ -543,7 +543,7 @@ namespace ceo190K {
 																		condition = propertyNames.Contains(name);
 																		if (condition)
 																		{
-																			properties.Y(index).yh("Value", this.dataConnection.GetConnectionProperty(name));
+																			properties.Y(index).SetAttribute("Value", this.dataConnection.GetConnectionProperty(name));
 																		}
 																	}
 																	for (int index = 0; index < propertyNames.Size(); index++)
@@ -675,13 +675,13 @@ namespace ceo190K {
 				foreach (EvdeFen.Sql.CatalogInfo catalog in catalogs)
 				{
 					OperationItem row = MetadataRows.G();
-					row.yh("CatalogName", catalog.GetCatalogName());
+					row.SetAttribute("CatalogName", catalog.GetCatalogName());
 					condition = extraColumns != null;
 					if (condition)
 					{
 						foreach (ExtraColumn extraColumn in extraColumns)
 						{
-							row.yh(extraColumn.Name, catalog.GetExtraInfo(extraColumn.InfoKey));
+							row.SetAttribute(extraColumn.Name, catalog.GetExtraInfo(extraColumn.InfoKey));
 						}
 					}
 					rows.Add(row);
@@ -709,8 +709,8 @@ namespace ceo190K {
 				foreach (EvdeFen.Sql.SchemaInfo schema in schemas)
 				{
 					OperationItem row = MetadataRows.G();
-					row.yh("CatalogName", schema.GetCatalogName());
-					row.yh("SchemaName", schema.GetSchemaName());
+					row.SetAttribute("CatalogName", schema.GetCatalogName());
+					row.SetAttribute("SchemaName", schema.GetSchemaName());
 					rows.Add(row);
 				}
 			}
@@ -760,17 +760,17 @@ namespace ceo190K {
 			{
 				OperationItem row = MetadataRows.G();
 				EvdeFen.Sql.TableInfo info = tables.j(i);
-				row.yh("CatalogName", info.GetCatalogName());
-				row.yh("SchemaName", info.GetSchemaName());
-				row.yh("TableName", info.GetTableName());
-				row.yh("TableType", info.GetTableType());
-				row.yh("Description", info.GetRemark());
+				row.SetAttribute("CatalogName", info.GetCatalogName());
+				row.SetAttribute("SchemaName", info.GetSchemaName());
+				row.SetAttribute("TableName", info.GetTableName());
+				row.SetAttribute("TableType", info.GetTableType());
+				row.SetAttribute("Description", info.GetRemark());
 				condition = extraColumns != null;
 				if (condition)
 				{
 					foreach (ExtraColumn extraColumn in extraColumns)
 					{
-						row.yh(extraColumn.Name, info.GetExtraInfo(extraColumn.InfoKey));
+						row.SetAttribute(extraColumn.Name, info.GetExtraInfo(extraColumn.InfoKey));
 					}
 				}
 				rows.Add(row);
@@ -835,9 +835,9 @@ namespace ceo190K {
 					{
 						OperationItem row = MetadataRows.G();
 						// Without a key column, the entry's own Id field is read.
-						row.yh("Id", entry.GetAttribute(AL.IsNullOrEmpty(keyColumn) ? "Id" : keyColumn));
-						row.yh("Batch", batch);
-						row.yh("Operation", operation);
+						row.SetAttribute("Id", entry.GetAttribute(AL.IsNullOrEmpty(keyColumn) ? "Id" : keyColumn));
+						row.SetAttribute("Batch", batch);
+						row.SetAttribute("Operation", operation);
 						// A Message is only set for a failed entry with a non-empty error message.
 						// It is FAILED when there is no status code, and otherwise code:message,
 						// for example 404:Not found.
@@ -850,7 +850,7 @@ namespace ceo190K {
 							if (condition)
 							{
 								string message = AL.IsNullOrEmpty(errorStatusCode) ? "FAILED" : $"{errorStatusCode}:{errorMessage}";
-								row.yh("Message", message);
+								row.SetAttribute("Message", message);
 							}
 						}
 						rows.Add(row);
@@ -885,10 +885,10 @@ namespace ceo190K {
 							condition = keyIndex > -1;
 							if (condition)
 							{
-								row.yh("Id", (string)resultSet.GetValue(keyIndex, 16));
+								row.SetAttribute("Id", (string)resultSet.GetValue(keyIndex, 16));
 							}
-							row.yh("Batch", batch);
-							row.yh("Operation", operation);
+							row.SetAttribute("Batch", batch);
+							row.SetAttribute("Operation", operation);
 							condition = !((bool)resultSet.GetValue(successIndex, 3));
 							if (condition)
 							{
@@ -898,7 +898,7 @@ namespace ceo190K {
 								if (condition)
 								{
 									string message = AL.IsNullOrEmpty(errorStatusCode) ? "FAILED" : $"{errorStatusCode}:{errorMessage}";
-									row.yh("Message", message);
+									row.SetAttribute("Message", message);
 								}
 							}
 							rows.Add(row);
@@ -940,16 +940,16 @@ namespace ceo190K {
 			{
 				EvdeFen.Sql.IndexInfo info = indexes.u(i);
 				OperationItem row = MetadataRows.G();
-				row.yh("CatalogName", info.GetCatalogName());
-				row.yh("SchemaName", info.GetSchemaName());
-				row.yh("TableName", info.GetTableName());
-				row.yh("IndexName", info.GetIndexName());
-				row.yh("ColumnName", info.GetColumnName());
-				row.yh("IsUnique", string.Concat(info.GetIsUnique()));
-				row.yh("IsPrimary", string.Concat(info.GetIsprimary()));
-				row.yh("Type", string.Concat(info.GetType()));
-				row.yh("SortOrder", info.GetSortOrder());
-				row.yh("Ordinal_Position", string.Concat(info.GetOrdinal()));
+				row.SetAttribute("CatalogName", info.GetCatalogName());
+				row.SetAttribute("SchemaName", info.GetSchemaName());
+				row.SetAttribute("TableName", info.GetTableName());
+				row.SetAttribute("IndexName", info.GetIndexName());
+				row.SetAttribute("ColumnName", info.GetColumnName());
+				row.SetAttribute("IsUnique", string.Concat(info.GetIsUnique()));
+				row.SetAttribute("IsPrimary", string.Concat(info.GetIsprimary()));
+				row.SetAttribute("Type", string.Concat(info.GetType()));
+				row.SetAttribute("SortOrder", info.GetSortOrder());
+				row.SetAttribute("Ordinal_Position", string.Concat(info.GetOrdinal()));
 				rows.Add(row);
 			}
 			return rows;
@@ -973,18 +973,18 @@ namespace ceo190K {
 			{
 				OperationItem row = MetadataRows.G();
 				EvdeFen.Sql.TableInfo info = views.j(i);
-				row.yh("CatalogName", info.GetCatalogName());
-				row.yh("SchemaName", info.GetSchemaName());
-				row.yh("TableName", info.GetTableName());
-				row.yh("TableType", info.GetTableType());
-				row.yh("Description", info.GetRemark());
-				row.yh("IsUpdateable", IsUpdateable(info, "VIEW"));
+				row.SetAttribute("CatalogName", info.GetCatalogName());
+				row.SetAttribute("SchemaName", info.GetSchemaName());
+				row.SetAttribute("TableName", info.GetTableName());
+				row.SetAttribute("TableType", info.GetTableType());
+				row.SetAttribute("Description", info.GetRemark());
+				row.SetAttribute("IsUpdateable", IsUpdateable(info, "VIEW"));
 				condition = extraColumns != null;
 				if (condition)
 				{
 					foreach (ExtraColumn extraColumn in extraColumns)
 					{
-						row.yh(extraColumn.Name, info.GetExtraInfo(extraColumn.InfoKey));
+						row.SetAttribute(extraColumn.Name, info.GetExtraInfo(extraColumn.InfoKey));
 					}
 				}
 				rows.Add(row);
@@ -1173,12 +1173,12 @@ namespace ceo190K {
 						continue;
 					}
 				}
-				row.yh("CatalogName", info.GetCatalogName());
-				row.yh("SchemaName", info.GetSchemaName());
-				row.yh("TableName", info.GetTableName());
-				row.yh("ColumnName", info.GetColumnName());
+				row.SetAttribute("CatalogName", info.GetCatalogName());
+				row.SetAttribute("SchemaName", info.GetSchemaName());
+				row.SetAttribute("TableName", info.GetTableName());
+				row.SetAttribute("ColumnName", info.GetColumnName());
 				int dataType = info.GetDataType();
-				row.yh("DataType", string.Concat(dataType));
+				row.SetAttribute("DataType", string.Concat(dataType));
 				string dataTypeName = null;
 				condition = this.dataTypeExtension != null;
 				if (condition)
@@ -1192,55 +1192,55 @@ namespace ceo190K {
 				{
 					dataTypeName = DataTypeNames.TypeName(dataType);
 				}
-				row.yh("DataTypeName", dataTypeName);
+				row.SetAttribute("DataTypeName", dataTypeName);
 				// A size, scale or precision of -1 means unknown, and the cell is left unset
 				// rather than written as -1.
 				condition = info.GetColumnSize() > -1;
 				if (condition)
 				{
-					row.yh("Length", string.Concat(info.GetColumnSize()));
+					row.SetAttribute("Length", string.Concat(info.GetColumnSize()));
 				}
 				condition = info.GetScale() > -1;
 				if (condition)
 				{
-					row.yh("NumericScale", string.Concat(info.GetScale()));
+					row.SetAttribute("NumericScale", string.Concat(info.GetScale()));
 				}
-				row.yh("IsNullable", string.Concat(info.GetIsNullable()));
-				row.yh("Description", info.GetDescription());
-				row.yh("Ordinal", string.Concat(info.GetOrdinal()));
-				row.yh("IsAutoIncrement", string.Concat(info.GetIsAutoIncrement()));
-				row.yh("IsGeneratedColumn", string.Concat(info.GetIsDbGenerated()));
-				row.yh("IsOwnedByDb", string.Concat(info.GetIsOwnedByDB()));
-				row.yh("IsReadOnly", string.Concat(info.GetIsReadonly()));
-				row.yh("IsKey", string.Concat(info.GetIsKey()));
+				row.SetAttribute("IsNullable", string.Concat(info.GetIsNullable()));
+				row.SetAttribute("Description", info.GetDescription());
+				row.SetAttribute("Ordinal", string.Concat(info.GetOrdinal()));
+				row.SetAttribute("IsAutoIncrement", string.Concat(info.GetIsAutoIncrement()));
+				row.SetAttribute("IsGeneratedColumn", string.Concat(info.GetIsDbGenerated()));
+				row.SetAttribute("IsOwnedByDb", string.Concat(info.GetIsOwnedByDB()));
+				row.SetAttribute("IsReadOnly", string.Concat(info.GetIsReadonly()));
+				row.SetAttribute("IsKey", string.Concat(info.GetIsKey()));
 				condition = info.GetIsKey();
 				if (condition)
 				{
-					row.yh("PrimaryKeyName", info.GetExtraInfo("PrimaryKeyName"));
+					row.SetAttribute("PrimaryKeyName", info.GetExtraInfo("PrimaryKeyName"));
 				}
 				bool isArray = AL.ParseBool(info.GetExtraInfo("IsArray"), false);
-				row.yh("IsArray", isArray ? "true" : "false");
-				row.yh("IsPseudoColumn", isPseudoColumn ? "true" : "false");
+				row.SetAttribute("IsArray", isArray ? "true" : "false");
+				row.SetAttribute("IsPseudoColumn", isPseudoColumn ? "true" : "false");
 				condition = info.GetPrecision() > -1;
 				if (condition)
 				{
-					row.yh("NumericPrecision", string.Concat(info.GetPrecision()));
+					row.SetAttribute("NumericPrecision", string.Concat(info.GetPrecision()));
 				}
 				condition = extraColumns != null;
 				if (condition)
 				{
 					foreach (ExtraColumn extraColumn in extraColumns)
 					{
-						row.yh(extraColumn.Name, info.GetExtraInfo(extraColumn.InfoKey));
+						row.SetAttribute(extraColumn.Name, info.GetExtraInfo(extraColumn.InfoKey));
 					}
 				}
-				row.yh("IsHidden", string.Concat(info.GetIsHidden()));
+				row.SetAttribute("IsHidden", string.Concat(info.GetIsHidden()));
 				// Key mode overwrites IsKey with true and adds IsForeignKey false, matching the
 				// shape of the sys_keycolumns rows.
 				if (mode == 3)
 				{
-					row.yh("IsKey", "true");
-					row.yh("IsForeignKey", "false");
+					row.SetAttribute("IsKey", "true");
+					row.SetAttribute("IsForeignKey", "false");
 				}
 				rows.Add(row);
 			}
@@ -1345,11 +1345,11 @@ namespace ceo190K {
 			{
 				OperationItem row = MetadataRows.G();
 				EvdeFen.Sql.SpInfo info = procedures.Q(i);
-				row.yh("CatalogName", info.GetCatalogName());
-				row.yh("SchemaName", info.GetSchemaName());
-				row.yh("ProcedureName", info.GetProcedureName());
-				row.yh("Description", info.GetDescription());
-				row.yh("ProcedureType", info.GetProcedureType());
+				row.SetAttribute("CatalogName", info.GetCatalogName());
+				row.SetAttribute("SchemaName", info.GetSchemaName());
+				row.SetAttribute("ProcedureName", info.GetProcedureName());
+				row.SetAttribute("Description", info.GetDescription());
+				row.SetAttribute("ProcedureType", info.GetProcedureType());
 				rows.Add(row);
 			}
 			return rows;
@@ -1385,22 +1385,22 @@ namespace ceo190K {
 			{
 				OperationItem row = MetadataRows.G();
 				EvdeFen.Sql.SpParameterInfo info = procedureParameters.x(i);
-				row.yh("CatalogName", info.GetCatalogName());
-				row.yh("SchemaName", info.GetSchemaName());
-				row.yh("ProcedureName", info.GetProcedureName());
-				row.yh("ColumnName", info.GetParameterName());
-				row.yh("Direction", string.Concat(info.GetParamType()));
-				row.yh("DataType", string.Concat(info.GetDataType()));
-				row.yh("DataTypeName", info.GetDataTypeName());
-				row.yh("NumericPrecision", string.Concat(info.GetPrecision()));
-				row.yh("Length", string.Concat(info.GetColumnSize()));
-				row.yh("NumbericScale", string.Concat(info.GetScale()));
-				row.yh("IsNullable", string.Concat(info.GetIsNullable()));
-				row.yh("IsRequired", string.Concat(info.GetIsRequired()));
+				row.SetAttribute("CatalogName", info.GetCatalogName());
+				row.SetAttribute("SchemaName", info.GetSchemaName());
+				row.SetAttribute("ProcedureName", info.GetProcedureName());
+				row.SetAttribute("ColumnName", info.GetParameterName());
+				row.SetAttribute("Direction", string.Concat(info.GetParamType()));
+				row.SetAttribute("DataType", string.Concat(info.GetDataType()));
+				row.SetAttribute("DataTypeName", info.GetDataTypeName());
+				row.SetAttribute("NumericPrecision", string.Concat(info.GetPrecision()));
+				row.SetAttribute("Length", string.Concat(info.GetColumnSize()));
+				row.SetAttribute("NumbericScale", string.Concat(info.GetScale()));
+				row.SetAttribute("IsNullable", string.Concat(info.GetIsNullable()));
+				row.SetAttribute("IsRequired", string.Concat(info.GetIsRequired()));
 				bool isArray = AL.ParseBool(info.GetExtraInfo("IsArray"), false);
-				row.yh("IsArray", isArray ? "true" : "false");
-				row.yh("Description", info.GetDescription());
-				row.yh("Ordinal", string.Concat(info.GetOrdinal()));
+				row.SetAttribute("IsArray", isArray ? "true" : "false");
+				row.SetAttribute("Description", info.GetDescription());
+				row.SetAttribute("Ordinal", string.Concat(info.GetOrdinal()));
 				rows.Add(row);
 			}
 			return rows;
@@ -1433,33 +1433,33 @@ namespace ceo190K {
 			while (status.Q())
 			{
 				OperationItem row = MetadataRows.G();
-				row.yh("ReplicateId", status.K());
-				row.yh("Query", status.C());
-				row.yh("Source", status.L());
-				row.yh("Destination", status.Y());
-				row.yh("Other", status.u());
+				row.SetAttribute("ReplicateId", status.K());
+				row.SetAttribute("Query", status.C());
+				row.SetAttribute("Source", status.L());
+				row.SetAttribute("Destination", status.Y());
+				row.SetAttribute("Other", status.u());
 				condition = status.B() != null;
 				if (condition)
 				{
 					// Unset times, info and status are left out of the row, not written as empty
 					// strings.
-					row.yh("LastModTime", status.B().Format("yyyy-MM-dd'T'HH:mm:ssZ"));
+					row.SetAttribute("LastModTime", status.B().Format("yyyy-MM-dd'T'HH:mm:ssZ"));
 				}
 				condition = status.H() != null;
 				if (condition)
 				{
-					row.yh("LastRunTime", status.H().Format("yyyy-MM-dd'T'HH:mm:ssZ"));
+					row.SetAttribute("LastRunTime", status.H().Format("yyyy-MM-dd'T'HH:mm:ssZ"));
 				}
-				row.yh("AffectedRows", string.Concat(status.T()));
+				row.SetAttribute("AffectedRows", string.Concat(status.T()));
 				condition = status.x() != null;
 				if (condition)
 				{
-					row.yh("Info", status.x());
+					row.SetAttribute("Info", status.x());
 				}
 				condition = status.E() != null;
 				if (condition)
 				{
-					row.yh("Status", status.E());
+					row.SetAttribute("Status", status.E());
 				}
 				rows.Add(row);
 			}
@@ -1469,13 +1469,13 @@ namespace ceo190K {
 		private static OperationItem ToQueryStatsRow(QueryStat stats)
 		{
 			OperationItem row = MetadataRows.G();
-			row.yh("Id", stats.P);
-			row.yh("ConnectionId", stats.x);
-			row.yh("Sql", stats.l);
-			row.yh("IsRunning", stats.F ? "true" : "false");
+			row.SetAttribute("Id", stats.P);
+			row.SetAttribute("ConnectionId", stats.x);
+			row.SetAttribute("Sql", stats.l);
+			row.SetAttribute("IsRunning", stats.F ? "true" : "false");
 			// A missing start time is written as null.
-			row.yh("StartTime", stats.A == null ? null : stats.A.Format("yyyy-MM-dd HH:mm:ss"));
-			row.yh("AffectedRows", string.Concat(stats.bgj));
+			row.SetAttribute("StartTime", stats.A == null ? null : stats.A.Format("yyyy-MM-dd HH:mm:ss"));
+			row.SetAttribute("AffectedRows", string.Concat(stats.bgj));
 			return row;
 		}
 
@@ -2032,23 +2032,23 @@ namespace ceo190K {
 			foreach (EvdeFen.Sql.ForeignKeyInfo foreignKey in foreignKeys)
 			{
 				OperationItem row = MetadataRows.G();
-				row.yh("CatalogName", foreignKey.GetFkCatalogName());
-				row.yh("SchemaName", foreignKey.GetFkSchemaName());
-				row.yh("TableName", foreignKey.GetFkTableName());
-				row.yh("ColumnName", foreignKey.GetFkColumnName());
-				row.yh("IsKey", "false");
-				row.yh("IsForeignKey", "true");
-				row.yh("PrimaryKeyName", foreignKey.GetPkName());
-				row.yh("ForeignKeyName", foreignKey.GetFkName());
+				row.SetAttribute("CatalogName", foreignKey.GetFkCatalogName());
+				row.SetAttribute("SchemaName", foreignKey.GetFkSchemaName());
+				row.SetAttribute("TableName", foreignKey.GetFkTableName());
+				row.SetAttribute("ColumnName", foreignKey.GetFkColumnName());
+				row.SetAttribute("IsKey", "false");
+				row.SetAttribute("IsForeignKey", "true");
+				row.SetAttribute("PrimaryKeyName", foreignKey.GetPkName());
+				row.SetAttribute("ForeignKeyName", foreignKey.GetFkName());
 				string referencedCatalog = foreignKey.GetPkCatalogName();
 				// A missing referenced catalog or schema falls back to the current connection's
 				// catalog or schema.
-				row.yh("ReferencedCatalogName", referencedCatalog != null ? referencedCatalog : this.dataConnection.GetCatalogName());
+				row.SetAttribute("ReferencedCatalogName", referencedCatalog != null ? referencedCatalog : this.dataConnection.GetCatalogName());
 				string referencedSchema = foreignKey.GetPkSchemaName();
-				row.yh("ReferencedSchemaName", referencedSchema != null ? referencedSchema : this.dataConnection.GetSchemaName());
-				row.yh("ReferencedTableName", foreignKey.GetPkTableName());
-				row.yh("ReferencedColumnName", foreignKey.GetPkColumnName());
-				row.yh("ForeignKeyType", foreignKeyType);
+				row.SetAttribute("ReferencedSchemaName", referencedSchema != null ? referencedSchema : this.dataConnection.GetSchemaName());
+				row.SetAttribute("ReferencedTableName", foreignKey.GetPkTableName());
+				row.SetAttribute("ReferencedColumnName", foreignKey.GetPkColumnName());
+				row.SetAttribute("ForeignKeyType", foreignKeyType);
 				rows.Add(row);
 			}
 			return rows;
@@ -2060,17 +2060,17 @@ namespace ceo190K {
 			foreach (EvdeFen.Sql.ColumnInfo column in columns)
 			{
 				OperationItem row = MetadataRows.G();
-				row.yh("CatalogName", column.GetCatalogName());
-				row.yh("SchemaName", column.GetSchemaName());
-				row.yh("TableName", column.GetTableName());
-				row.yh("ColumnName", column.GetColumnName());
-				row.yh("IsKey", "true");
-				row.yh("IsForeignKey", "false");
+				row.SetAttribute("CatalogName", column.GetCatalogName());
+				row.SetAttribute("SchemaName", column.GetSchemaName());
+				row.SetAttribute("TableName", column.GetTableName());
+				row.SetAttribute("ColumnName", column.GetColumnName());
+				row.SetAttribute("IsKey", "true");
+				row.SetAttribute("IsForeignKey", "false");
 				string primaryKeyName = column.GetExtraInfo("PrimaryKeyName");
 				bool condition = !AL.IsNullOrEmpty(primaryKeyName);
 				if (condition)
 				{
-					row.yh("PrimaryKeyName", primaryKeyName);
+					row.SetAttribute("PrimaryKeyName", primaryKeyName);
 				}
 				rows.Add(row);
 			}
@@ -2168,16 +2168,16 @@ namespace ceo190K {
 		{
 			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			OperationItem row = MetadataRows.G();
-			row.yh("Product", ProviderInfo.T("Product"));
-			row.yh("Version", ProviderInfo.T("Version"));
-			row.yh("Datasource", ProviderInfo.T("Datasource"));
-			row.yh("NodeId", ProviderInfo.T("NodeId"));
-			row.yh("HelpURL", ProviderInfo.T("HelpURL"));
-			row.yh("License", ProviderInfo.T("License"));
-			row.yh("Location", ProviderInfo.T("Location"));
-			row.yh("Environment", ProviderInfo.T("Environment"));
-			row.yh("DataSyncVersion", ProviderInfo.T("DataSyncVersion"));
-			row.yh("DataSyncCategory", ProviderInfo.T("DataSyncCategory"));
+			row.SetAttribute("Product", ProviderInfo.T("Product"));
+			row.SetAttribute("Version", ProviderInfo.T("Version"));
+			row.SetAttribute("Datasource", ProviderInfo.T("Datasource"));
+			row.SetAttribute("NodeId", ProviderInfo.T("NodeId"));
+			row.SetAttribute("HelpURL", ProviderInfo.T("HelpURL"));
+			row.SetAttribute("License", ProviderInfo.T("License"));
+			row.SetAttribute("Location", ProviderInfo.T("Location"));
+			row.SetAttribute("Environment", ProviderInfo.T("Environment"));
+			row.SetAttribute("DataSyncVersion", ProviderInfo.T("DataSyncVersion"));
+			row.SetAttribute("DataSyncCategory", ProviderInfo.T("DataSyncCategory"));
 			rows.Add(row);
 			return rows;
 		}
@@ -2452,16 +2452,16 @@ namespace ceo190K {
 		private static OperationItem SqlInfoRow(string name, string value)
 		{
 			OperationItem row = MetadataRows.G();
-			row.yh("NAME", name);
-			row.yh("VALUE", value);
+			row.SetAttribute("NAME", name);
+			row.SetAttribute("VALUE", value);
 			return row;
 		}
 
 		private static OperationItem OptionRow(string name, string value)
 		{
 			OperationItem row = MetadataRows.G();
-			row.yh("Name", name);
-			row.yh("Value", value);
+			row.SetAttribute("Name", name);
+			row.SetAttribute("Value", value);
 			return row;
 		}
 

@@ -164,20 +164,20 @@ namespace ceo190K
 
             OperationItem a = mirorelBox.qJ();
             AL.CopyAttributes(mirorelBox.qa(), a, false);
-               a.yh("foldername", a.GetAttribute("folderdisplayname"));
-         a.yh("select", "DisplayName,FolderId");
-         a.yh("fieldname#", "DisplayName");
-         a.yh("fieldname#", "FolderId");
-         a.yh("fieldotherxpath#", "/Folders/Folder/DisplayName");
-         a.yh("fieldotherxpath#", "/Folders/Folder/FolderId@Id");
+               a.SetAttribute("foldername", a.GetAttribute("folderdisplayname"));
+         a.SetAttribute("select", "DisplayName,FolderId");
+         a.SetAttribute("fieldname#", "DisplayName");
+         a.SetAttribute("fieldname#", "FolderId");
+         a.SetAttribute("fieldotherxpath#", "/Folders/Folder/DisplayName");
+         a.SetAttribute("fieldotherxpath#", "/Folders/Folder/FolderId@Id");
 
 
-         a.yh("fielduri#", "folder:DisplayName");
-            a.yh("fielduri#", "folder:FolderId");
+         a.SetAttribute("fielduri#", "folder:DisplayName");
+            a.SetAttribute("fielduri#", "folder:FolderId");
 
             // The display name is XML-escaped before it is placed into the filter constant, so quotes
             // or markup in the name stay part of the value.
-            a.yh("filter", "<t:IsEqualTo><t:FieldURI FieldURI=\"folder:DisplayName\" /><t:FieldURIOrConstant><t:Constant Value=\"" + System.Security.SecurityElement.Escape(a.GetAttribute("folderdisplayname")) + "\" /></t:FieldURIOrConstant></t:IsEqualTo>");
+            a.SetAttribute("filter", "<t:IsEqualTo><t:FieldURI FieldURI=\"folder:DisplayName\" /><t:FieldURIOrConstant><t:Constant Value=\"" + System.Security.SecurityElement.Escape(a.GetAttribute("folderdisplayname")) + "\" /></t:FieldURIOrConstant></t:IsEqualTo>");
 
             OperationItem[] processXRes = mirorelBox.Ug(new FindFolderOperation(), a);
 

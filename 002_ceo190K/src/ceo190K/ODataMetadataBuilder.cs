@@ -21,7 +21,7 @@ namespace ceo190K {
                 this.includeLinkedColumns = ddd.eP("IncludeLinkedColumns", this.includeLinkedColumns);
             }
 
-            w.yh("allowresourceurl", allowResourceUrl ? "true" : "false");
+            w.SetAttribute("allowresourceurl", allowResourceUrl ? "true" : "false");
             TableInfo tableInfo = null;
             navigationPropertiesAsViews = ddd.eP("NavigationPropertiesAsViews", navigationPropertiesAsViews);
             this.supportsExpand = ddd.eP("SupportsExpand", this.supportsExpand);
@@ -48,14 +48,14 @@ namespace ceo190K {
             } else {
                 // entityset is sent only when it differs from the table name.
                 if (tableName != null && !tableName.Equals(entitySetName)) {
-                    w.yh("entityset", entitySetName);
+                    w.SetAttribute("entityset", entitySetName);
                 }
 
                 if (allowResourceUrl) {
-                    w.yh("_odataserviceurl", ddd.GetConnectionProperty("_odataserviceurl"));
+                    w.SetAttribute("_odataserviceurl", ddd.GetConnectionProperty("_odataserviceurl"));
                     isResourceUrl = tableInfo != null && AL.ParseBool(tableInfo.GetExtraInfo("other:IsResourceURL"), false);
                     if (isResourceUrl) {
-                        w.yh("_odatatablefeeddata", ddd.GetConnectionProperty("_odatatablefeeddata"));
+                        w.SetAttribute("_odatatablefeeddata", ddd.GetConnectionProperty("_odatatablefeeddata"));
                     } else {
                         w.nP("_odatatablefeeddata");
                     }

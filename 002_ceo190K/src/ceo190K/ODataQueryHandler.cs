@@ -29,9 +29,9 @@ namespace ceo190K {
             TableInfo table = QueryHelpers.FindTable(h, parser.GetSelect().GetTableName(), true);
             String entitySet = null;
             if (AL.IsNullOrEmpty(ddt))
-                w.yh("entityset", entitySet = table.GetTableName());
+                w.SetAttribute("entityset", entitySet = table.GetTableName());
             else
-                w.yh("entityset", entitySet = ddt);
+                w.SetAttribute("entityset", entitySet = ddt);
             ColumnInfo[] columns = QueryHelpers.GetColumns(h, parser.GetSelect().GetTable().GetCatalog(), parser.GetSelect().GetTable().GetSchema(), parser.GetSelect().GetTableName());
             if (AL.EqualsIgnoreCase(table.GetExtraInfo("other:TableKind"), "navigation_set") || AL.EqualsIgnoreCase(table.GetExtraInfo("other:TableKind"), "navigation_single")) {
                 isNavigation = true;
@@ -42,19 +42,19 @@ namespace ceo190K {
             ddq.j(W() + "");
             ddq.m(ODataDefaults.K(ddd, X));
             ddq.B(ODataDefaults.G(ddd, X));
-            w.yh("useidurl", "" + dda);
+            w.SetAttribute("useidurl", "" + dda);
             string kind = "Collection";
             bool parentIsSingle = false;
             if (!isNavigation) {
                 kind = AL.IsNullOrEmpty(table.GetExtraInfo("other:TableKind")) || "EntitySet".Equals(table.GetExtraInfo("other:TableKind")) ? "EntitySet" : "Singleton";
-                w.yh("parentType", kind);
+                w.SetAttribute("parentType", kind);
             }
             bool hasUrl = false;
             bool parentFiltered = false;
-            w.yh("urltype", "search");
+            w.SetAttribute("urltype", "search");
             if (!AL.IsNullOrEmpty(h.nU("id")) && dda) {
-                w.yh("url", h.nU("id"));
-                w.yh("urltype", "id");
+                w.SetAttribute("url", h.nU("id"));
+                w.SetAttribute("urltype", "id");
                 hasUrl = true;
                 ddx = false;
                 ddu = false;
@@ -65,12 +65,12 @@ namespace ceo190K {
                     ddq.Pj(true);
                     ddq.PO(table.GetExtraInfo("other:TableKind"));
                     kind = "navigation_set".Equals(table.GetExtraInfo("other:TableKind")) ? "Collection" : "Entity";
-                    w.yh("navigationType", kind);
+                    w.SetAttribute("navigationType", kind);
                     parentIsSingle = AL.ParseBool(table.GetExtraInfo("other:ParentIsSingle"), false);
                     if (!parentIsSingle)
-                        w.yh("parentType", "EntitySet");
+                        w.SetAttribute("parentType", "EntitySet");
                     else
-                        w.yh("parentType", kind.Equals("Collection") ? "EntitySet" : "Singleton");
+                        w.SetAttribute("parentType", kind.Equals("Collection") ? "EntitySet" : "Singleton");
                     hasUrl = parentFiltered = ApplyParentFilter(h, w, table, columns, parser.GetSelect());
                     if (!parentFiltered && !parentIsSingle) {
                         String tableHref = table.GetExtraInfo("other:TableHref");
@@ -143,11 +143,11 @@ namespace ceo190K {
                 }
             }
             if (!AL.IsNullOrEmpty(h.nU("directurl"))) {
-                w.yh("directurl", h.nU("directurl"));
-                w.yh("url", h.nU("directurl"));
-                w.yh("urltype", "direct");
+                w.SetAttribute("directurl", h.nU("directurl"));
+                w.SetAttribute("url", h.nU("directurl"));
+                w.SetAttribute("urltype", "direct");
                 if (!AL.IsNullOrEmpty(h.nU("urltype")))
-                    w.yh("urltype", h.nU("urltype"));
+                    w.SetAttribute("urltype", h.nU("urltype"));
                 hasUrl = true;
             }
             if (!AL.IsNullOrEmpty(h.nU("rows@next")) && !(pageProvider is OffsetPageProvider)) {
@@ -188,9 +188,9 @@ namespace ceo190K {
                         keyColumns.Add(column);
                     }
                 }
-                w.yh("useidurl", "false");
-                w.yh("keynames", keyNames.ToString());
-                w.yh("keytypes", keyTypes.ToString());
+                w.SetAttribute("useidurl", "false");
+                w.SetAttribute("keynames", keyNames.ToString());
+                w.SetAttribute("keytypes", keyTypes.ToString());
             }
             if (AL.IsNullOrEmpty(w.GetAttribute("directurl"))) {
                 String select = ddq.D();
@@ -199,19 +199,19 @@ namespace ceo190K {
                         // When ddv is positive and smaller than the limit, it caps the page. For
                         // example limit 5000 with ddv 1000 sends top=1000, and dcz marks that more
                         // pages may follow.
-                        w.yh("top", ("" + (limit > ddv && ddv > 0 ? ddv : limit)));
+                        w.SetAttribute("top", ("" + (limit > ddv && ddv > 0 ? ddv : limit)));
                         dcz = true;
                     }
                 }
                 // The server page size replaces any top value set above when client paging is
                 // active.
                 if (pageSize > -1 && U)
-                    w.yh("top", ("" + pageSize));
+                    w.SetAttribute("top", ("" + pageSize));
                 if (deb > -1 && l)
-                    w.yh("skip", ("" + deb));
+                    w.SetAttribute("skip", ("" + deb));
                 else {
                     if (l)
-                        w.yh("skip", (parser.GetSelect().GetOffset() <= -1 ? "" : parser.GetSelect().GetOffset() + ""));
+                        w.SetAttribute("skip", (parser.GetSelect().GetOffset() <= -1 ? "" : parser.GetSelect().GetOffset() + ""));
                 }
                 // Key columns are appended to an explicit select list so that each row can still
                 // be identified. The check is a substring match, so a key whose name is contained
@@ -238,8 +238,8 @@ namespace ceo190K {
                     s = false;
                 }
                 if (useIdUrl) {
-                    w.yh("urltype", "id");
-                    w.yh("url", idUrl);
+                    w.SetAttribute("urltype", "id");
+                    w.SetAttribute("url", idUrl);
                     s = false;
                     // A key URL returns a single entity, so top and skip are removed and client
                     // paging is turned off.
@@ -249,39 +249,39 @@ namespace ceo190K {
                         ddx = false;
                     }
                 }
-                w.yh("select", (base.q ? select : ""));
-                w.yh("filter", (s ? ddq.Q() : ""));
-                w.yh("apply", apply);
-                w.yh("orderby", ((ddu || !AL.IsNullOrEmpty(apply)) ? ddq.m() : ""));
+                w.SetAttribute("select", (base.q ? select : ""));
+                w.SetAttribute("filter", (s ? ddq.Q() : ""));
+                w.SetAttribute("apply", apply);
+                w.SetAttribute("orderby", ((ddu || !AL.IsNullOrEmpty(apply)) ? ddq.m() : ""));
                 if (countMode.Equals("CountOnly"))
                     ddx = false;
-                w.yh("count", countMode);
+                w.SetAttribute("count", countMode);
             }
             if (!AL.IsNullOrEmpty(h.nU("QueryOptions")))
-                w.yh("customqueryoptions", h.nU("QueryOptions"));
+                w.SetAttribute("customqueryoptions", h.nU("QueryOptions"));
             if (!hasUrl && !AL.IsNullOrEmpty(v)) {
-                w.yh("tablehref", v);
-                w.yh("url", ddr);
-                w.yh("urltype", dds);
+                w.SetAttribute("tablehref", v);
+                w.SetAttribute("url", ddr);
+                w.SetAttribute("urltype", dds);
             } else {
                 String tableHref = table.GetExtraInfo("other:TableHref");
                 if (!isNavigation) {
-                    w.yh("kind", table.GetExtraInfo("other:TableKind"));
+                    w.SetAttribute("kind", table.GetExtraInfo("other:TableKind"));
                 } else {
                     if (AL.IsNullOrEmpty(w.GetAttribute("apply"))) {
-                        w.yh("kind", AL.EqualsIgnoreCase(table.GetExtraInfo("other:TableKind"), "navigation_set") ? "EntitySet" : "Singleton");
+                        w.SetAttribute("kind", AL.EqualsIgnoreCase(table.GetExtraInfo("other:TableKind"), "navigation_set") ? "EntitySet" : "Singleton");
                         if (!parentIsSingle) {
                             if (!parentFiltered) {
-                                w.yh("expand", ddq.I());
+                                w.SetAttribute("expand", ddq.I());
                                 // The related set is pushed as the navigation target when there is
                                 // no URL yet or the URL already uses $expand. The parent href, the
                                 // text before the last '/', becomes the table href.
                                 if (!hasUrl || w.GetAttribute("url").Contains("$expand=")) {
                                     ddy = StringHelpers.Substring(tableHref, tableHref.LastIndexOf('/') + 1);
-                                    w.yh("pushonnavigation", ddy);
+                                    w.SetAttribute("pushonnavigation", ddy);
                                 }
                             } else
-                                w.yh("parentType", "navigation_set".Equals(table.GetExtraInfo("other:TableKind")) ? "EntitySet" : "Singleton");
+                                w.SetAttribute("parentType", "navigation_set".Equals(table.GetExtraInfo("other:TableKind")) ? "EntitySet" : "Singleton");
                             tableHref = StringHelpers.Substring(tableHref, 0, tableHref.LastIndexOf('/'));
                         }
                     } else if (!AL.IsNullOrEmpty(tableHref)) {
@@ -296,21 +296,21 @@ namespace ceo190K {
                 }
                 if (!parentFiltered) {
                     if (w.GetAttribute("urltype").Equals("search")) {
-                        w.yh("url", tableHref);
-                        w.yh("urltype", "entityhref");
-                        w.yh("tablename", parser.GetSelect().GetTableName());
+                        w.SetAttribute("url", tableHref);
+                        w.SetAttribute("urltype", "entityhref");
+                        w.SetAttribute("tablename", parser.GetSelect().GetTableName());
                     }
-                    w.yh("tablehref", tableHref);
+                    w.SetAttribute("tablehref", tableHref);
                 }
             }
             m(table);
             if (!AL.IsNullOrEmpty(Q))
-                w.yh("parenttype", Q);
+                w.SetAttribute("parenttype", Q);
             S(w);
             T(w, table);
             CollectReflectValues(columns, "other:reflectvalue", h, parser.GetSelect().GetCriteria(), j);
             columnMap = o(columns, isNavigation);
-            w.yh("useidurl", "" + dda);
+            w.SetAttribute("useidurl", "" + dda);
             m();
             h.ci(new ODataGetOperation(), w, this);
             ProcessResult(lastResult, true);
@@ -383,9 +383,9 @@ namespace ceo190K {
                 w.nP("navigationType");
                 ddy = "";
             }
-            w.yh("url", url);
-            w.yh("directurl", url);
-            w.yh("urltype", "direct");
+            w.SetAttribute("url", url);
+            w.SetAttribute("directurl", url);
+            w.SetAttribute("urltype", "direct");
             return url;
         }
         private static void MapColumns(OperationItem parameters, ColumnInfo[] columns, bool isNavigation) {
@@ -415,7 +415,7 @@ namespace ceo190K {
                     parameters.yq("rename", column.GetColumnName().ToLower());
                 }
             }
-            parameters.yh("collections", collections.ToString());
+            parameters.SetAttribute("collections", collections.ToString());
         }
         /// <summary>
         /// Returns true only when the parent filter could not be resolved directly and base.l built
@@ -444,10 +444,10 @@ namespace ceo190K {
                 if (!AL.IsNullOrEmpty(url)) {
                     CollectParentKeys(columns, this.j, query.qa());
                     dda = useIdUrl;
-                    w.yh("url", url);
-                    w.yh("tablehref", url);
-                    w.yh("entityset", entitySet);
-                    w.yh("urltype", "search");
+                    w.SetAttribute("url", url);
+                    w.SetAttribute("tablehref", url);
+                    w.SetAttribute("entityset", entitySet);
+                    w.SetAttribute("urltype", "search");
                     return true;
                 } else
                     return false;
@@ -460,7 +460,7 @@ namespace ceo190K {
         private static void SetParentIds(ColumnInfo[] columns, OperationItem parameters) {
             foreach (ColumnInfo column in columns) {
                 if (ODataRequestBuilder.x(column))
-                    parameters.yh("parentid:" + column.GetExtraInfo("other:internalcolumnname"), column.GetColumnName());
+                    parameters.SetAttribute("parentid:" + column.GetExtraInfo("other:internalcolumnname"), column.GetColumnName());
             }
         }
         private static void CollectParentKeys(ColumnInfo[] columns, TypedHashtable<String, String> values, OperationItem parameters) {

@@ -58,23 +58,23 @@ namespace ceo190K {
 
 			convertToGmt = ddd.eP("convertdatetimetogmt", false) ? ddd.eP("convertdatetimetogmt", false) : ddd.eP("ConvertToGMT", false);
 			version = W();
-			w.yh("odataversion", W().ToString().Replace(',', '.'));
+			w.SetAttribute("odataversion", W().ToString().Replace(',', '.'));
 			T(w, QueryHelpers.FindTable(context, fromTable, false));
-			w.yh("sourceid", fromSetUrl + "(" + ODataLiterals.H(fromKeyType, context.nU("fromid"), version, "", convertToGmt, f(), I(), this.Q(), "", true) + ")/");
-			w.yh("destinationentityset", navProperty);
+			w.SetAttribute("sourceid", fromSetUrl + "(" + ODataLiterals.H(fromKeyType, context.nU("fromid"), version, "", convertToGmt, f(), I(), this.Q(), "", true) + ")/");
+			w.SetAttribute("destinationentityset", navProperty);
 			check = !isCollection || !(version < 4d);
 			if (!check) {
-				w.yh("destinationid", navProperty + "(" + ODataLiterals.H(toKeyType, context.nU("toid"), version, "", convertToGmt, f(), I(), this.Q(), "", true) + ")");
+				w.SetAttribute("destinationid", navProperty + "(" + ODataLiterals.H(toKeyType, context.nU("toid"), version, "", convertToGmt, f(), I(), this.Q(), "", true) + ")");
 			}
 			else {
 				check = !isCollection || !(version >= 4d);
 				if (!check) {
-					w.yh("destinationid", refSetUrl + "(" + ODataLiterals.H(toKeyType, context.nU("toid"), version, "", convertToGmt, f(), I(), this.Q(), "", true) + ")/");
+					w.SetAttribute("destinationid", refSetUrl + "(" + ODataLiterals.H(toKeyType, context.nU("toid"), version, "", convertToGmt, f(), I(), this.Q(), "", true) + ")/");
 				}
 				else {
 					check = isCollection || !(version <= 3d);
 					if (!check) {
-						w.yh("destinationid", navProperty);
+						w.SetAttribute("destinationid", navProperty);
 					}
 				}
 			}

@@ -128,7 +128,7 @@ namespace ceo190K {
                             }
                         } 
                         dfv.qX().nv(true);
-                        dfv.qX().yh("count", AL.Utf8Text(body,offset,body.Length - offset));
+                        dfv.qX().SetAttribute("count", AL.Utf8Text(body,offset,body.Length - offset));
                         dfv.qP();
                     }
                 }

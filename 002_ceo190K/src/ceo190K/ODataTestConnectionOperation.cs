@@ -6,8 +6,8 @@ namespace ceo190K {
 		}
 		public void K(OperationContext context) {
 			bool allowResourceUrl = ddd.eP("AllowResourceUrl", false);
-			w.yh("allowresourceurl", allowResourceUrl.ToString());
-			w.yh("addHeadersToOutput", "true");
+			w.SetAttribute("allowresourceurl", allowResourceUrl.ToString());
+			w.SetAttribute("addHeadersToOutput", "true");
 			bool check = !ddl || !AL.IsNullOrEmpty(ddd.GetConnectionProperty("_sapcsrftoken"));
 			if (!check) {
 				w.yq("header:name", "X-CSRF-Token");

@@ -613,11 +613,11 @@ namespace ceo190K {
         protected internal virtual void Fl(OperationContext inputs, OperationItem outputs)
         {
             // The OAuth version is written under both "version" and "oauthversion".
-            outputs.yh("version", O);
-            outputs.yh("OAuthAuthorizationUrl", Y);
-            outputs.yh("OAuthAccessTokenUrl", m);
-            outputs.yh("callbackurl", Q);
-            outputs.yh("oauthversion", O);
+            outputs.SetAttribute("version", O);
+            outputs.SetAttribute("OAuthAuthorizationUrl", Y);
+            outputs.SetAttribute("OAuthAccessTokenUrl", m);
+            outputs.SetAttribute("callbackurl", Q);
+            outputs.SetAttribute("oauthversion", O);
             OAuthClientCredentials.z((IDataConnection)inputs.nn("connection"), outputs, d, c, w);
             // The client id and secret are read back after OAuthClientCredentials.z has filled them into the outputs.
             P = outputs.GetAttribute("client_id");
@@ -638,7 +638,7 @@ namespace ceo190K {
                 F = inputs.nU("granttype");
             }
 
-            outputs.yh("granttype", F);
+            outputs.SetAttribute("granttype", F);
             // OAuth 1.0 additionally needs a request token URL.
             if (!AL.IsNullOrEmpty(O) && O.Equals("1.0") && AL.IsNullOrEmpty(t))
             {
@@ -653,7 +653,7 @@ namespace ceo190K {
             // Refresh requests use the separate refresh URL when one is set.
             if ("REFRESH".Equals(F) && !AL.IsNullOrEmpty(X))
             {
-                outputs.yh("OAuthAccessTokenUrl", X);
+                outputs.SetAttribute("OAuthAccessTokenUrl", X);
             }
 
             // The client id and secret are required for every grant except PASSWORD.
@@ -668,37 +668,37 @@ namespace ceo190K {
                 // Any auth mode other than "web" (case-insensitive) is sent as "App".
                 if (authMode.ToLower().Equals("web"))
                 {
-                    outputs.yh("authmode", "Web");
+                    outputs.SetAttribute("authmode", "Web");
                 }
                 else
                 {
-                    outputs.yh("authmode", "App");
+                    outputs.SetAttribute("authmode", "App");
                 }
             }
 
             if (!AL.IsNullOrEmpty(inputs.nU("Verifier")))
             {
-                outputs.yh("verifier", inputs.nU("Verifier"));
+                outputs.SetAttribute("verifier", inputs.nU("Verifier"));
             }
 
             if (!AL.IsNullOrEmpty(inputs.nU("AuthToken")))
             {
-                outputs.yh("AuthToken", inputs.nU("AuthToken"));
+                outputs.SetAttribute("AuthToken", inputs.nU("AuthToken"));
             }
 
             if (!AL.IsNullOrEmpty(inputs.nU("AuthSecret")))
             {
-                outputs.yh("AuthSecret", inputs.nU("AuthSecret"));
+                outputs.SetAttribute("AuthSecret", inputs.nU("AuthSecret"));
             }
 
             if (!AL.IsNullOrEmpty(inputs.nU("CallbackUrl")))
             {
-                outputs.yh("CallbackUrl", inputs.nU("CallbackUrl"));
+                outputs.SetAttribute("CallbackUrl", inputs.nU("CallbackUrl"));
             }
 
             if (!AL.IsNullOrEmpty(inputs.nU("State")))
             {
-                outputs.yh("State", inputs.nU("State"));
+                outputs.SetAttribute("State", inputs.nU("State"));
             }
 
             inputs.Ud(authorizer, outputs);
@@ -803,23 +803,23 @@ namespace ceo190K {
             // A resource takes precedence, so a scope is sent only when no resource is set.
             if (!AL.IsNullOrEmpty(a))
             {
-                outputs.yh("oauthparam:resource", a);
+                outputs.SetAttribute("oauthparam:resource", a);
             }
             else if (!AL.IsNullOrEmpty(k))
             {
-                outputs.yh("oauthparam:scope", k);
+                outputs.SetAttribute("oauthparam:scope", k);
             }
 
             base.Fl(inputs, outputs);
-            outputs.yh("authscheme", "NONE");
+            outputs.SetAttribute("authscheme", "NONE");
             // The client credential grant cannot use the "common" tenant. On the 2.0 endpoint it
             // also uses the Graph default scope.
             if (F != null && AL.EqualsIgnoreCase(F, "CLIENT"))
             {
                 if (AL.EqualsIgnoreCase(endpointVersion, "2.0"))
                 {
-                    outputs.yh("oauthparam:scope", "https://graph.microsoft.com/.default");
-                    outputs.yh("other_options", " ");
+                    outputs.SetAttribute("oauthparam:scope", "https://graph.microsoft.com/.default");
+                    outputs.SetAttribute("other_options", " ");
                 }
 
                 if (V.Equals("common"))

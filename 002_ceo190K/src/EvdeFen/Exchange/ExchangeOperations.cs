@@ -70,7 +70,7 @@ namespace ceo190K
 
 			ConfigureOperation(sOperation);
 
-			r.yh("url", _oRequest.nU("server"));
+			r.SetAttribute("url", _oRequest.nU("server"));
 
 			// Rows from an earlier call are cleared so one handler instance does not return stale
 			// results.
@@ -88,12 +88,12 @@ namespace ceo190K
 			if (sOperation.Equals("ewsCreateFolder"))
 			{
 				OperationItem oHelper = _oRequest.qJ();
-				oHelper.yh("query:table", base.c);
-				oHelper.yh("connectionobject", y.GetConnectionProperty("connectionobject"));
+				oHelper.SetAttribute("query:table", base.c);
+				oHelper.SetAttribute("connectionobject", y.GetConnectionProperty("connectionobject"));
 				ColumnInfo[] colInfo = djh.A();
 
-				r.yh("url", _oRequest.nU("server"));
-				r.yh("foldername", base.c);
+				r.SetAttribute("url", _oRequest.nU("server"));
+				r.SetAttribute("foldername", base.c);
 
 				string sUpdates = U.p();
 				if (AL.IsNullOrEmpty(sUpdates))
@@ -119,25 +119,25 @@ namespace ceo190K
 						fieldotherxpath = AL.IsNullOrEmpty(fieldotherxpath) ? ExchangeProcedureBase.N(base.c) + @"/" + sNamesArray[fieldindex] : fieldotherxpath;
 						// The trailing '#' keys are appended once per matching column, building
 						// parallel lists that the request walks in step.
-						r.yh("fieldotherxpath#", fieldotherxpath);
-						r.yh("fieldotherindex#", AL.DefaultIfEmpty(c.GetExtraInfo("other:FieldIndex"), ""));
-						r.yh("fieldname#", sNamesArray[fieldindex]);
-						r.yh("fieldvalue#", sValuesArray[fieldindex]);
+						r.SetAttribute("fieldotherxpath#", fieldotherxpath);
+						r.SetAttribute("fieldotherindex#", AL.DefaultIfEmpty(c.GetExtraInfo("other:FieldIndex"), ""));
+						r.SetAttribute("fieldname#", sNamesArray[fieldindex]);
+						r.SetAttribute("fieldvalue#", sValuesArray[fieldindex]);
 					}
 				}
 			}
 			else if (sOperation.Equals("ewsUpdateFolder"))
 			{
 				OperationItem oHelper = _oRequest.qJ();
-				oHelper.yh("query:table", base.c);
-				oHelper.yh("connectionobject", y.GetConnectionProperty("connectionobject"));
+				oHelper.SetAttribute("query:table", base.c);
+				oHelper.SetAttribute("connectionobject", y.GetConnectionProperty("connectionobject"));
 				ColumnInfo[] colInfo = djh.A();
 
 				// The required values for updating an Exchange folder
-				r.yh("url", _oRequest.nU("server"));
-				r.yh("foldername", base.c.ToLower());
+				r.SetAttribute("url", _oRequest.nU("server"));
+				r.SetAttribute("foldername", base.c.ToLower());
 				string folderId = _oRequest.nU("FolderId");
-				r.yh("folderid", folderId);
+				r.SetAttribute("folderid", folderId);
 				// A change key given in the statement wins; otherwise the current one is looked up
 				// so the update can still be sent.
 				string folderchangekey = U.Go();
@@ -145,7 +145,7 @@ namespace ceo190K
 				{
 					folderchangekey = GetFolderChangeKey(base.c, folderId);
 				}
-				r.yh("folderchangekey", folderchangekey);
+				r.SetAttribute("folderchangekey", folderchangekey);
 
 				string sUpdates = U.m();
 				if (AL.IsNullOrEmpty(sUpdates))
@@ -165,38 +165,38 @@ namespace ceo190K
 						string fieldotherxpath = c.GetExtraInfo("other:XPath");
 						// If there's no specific xpath, use the default one built from the table and the field name
 						fieldotherxpath = AL.IsNullOrEmpty(fieldotherxpath) ? ExchangeProcedureBase.N(base.c) + @"/" + sNamesArray[fieldindex] : fieldotherxpath;
-						r.yh("fieldotherxpath#", fieldotherxpath);
-						r.yh("fieldotherindex#", AL.DefaultIfEmpty(c.GetExtraInfo("other:FieldIndex"), ""));
-						r.yh("fieldotheruri#", c.GetExtraInfo("other:FieldURI"));
-						r.yh("fieldname#", sNamesArray[fieldindex]);
-						r.yh("fieldvalue#", sValuesArray[fieldindex]);
+						r.SetAttribute("fieldotherxpath#", fieldotherxpath);
+						r.SetAttribute("fieldotherindex#", AL.DefaultIfEmpty(c.GetExtraInfo("other:FieldIndex"), ""));
+						r.SetAttribute("fieldotheruri#", c.GetExtraInfo("other:FieldURI"));
+						r.SetAttribute("fieldname#", sNamesArray[fieldindex]);
+						r.SetAttribute("fieldvalue#", sValuesArray[fieldindex]);
 					}
 				}
 			}
 			else if (sOperation.Equals("ewsDeleteFolder"))
 			{
 				// The required values for deleting a folder
-				r.yh("url", _oRequest.nU("server"));
-				r.yh("foldername", base.c.ToLower());
-				r.yh("parentfoldername", U.G());
-				r.yh("folderid", _oRequest.nU("FolderId"));
+				r.SetAttribute("url", _oRequest.nU("server"));
+				r.SetAttribute("foldername", base.c.ToLower());
+				r.SetAttribute("parentfoldername", U.G());
+				r.SetAttribute("folderid", _oRequest.nU("FolderId"));
 				string folderchangekey = U.Go();
 				if (AL.IsNullOrEmpty(folderchangekey))
 				{
 					folderchangekey = GetFolderChangeKey(base.c, _oRequest.nU("FolderId"));
 				}
-				r.yh("folderchangekey", folderchangekey);
+				r.SetAttribute("folderchangekey", folderchangekey);
 			}
 			else if (sOperation.Equals("ewsGetUserOofSettings"))
 			{
-				r.yh("OofUser", _oRequest.nU("User"));
-				r.yh("ImpersonationUser", _oRequest.nU("ImpersonationUser"));
+				r.SetAttribute("OofUser", _oRequest.nU("User"));
+				r.SetAttribute("ImpersonationUser", _oRequest.nU("ImpersonationUser"));
 			}
 			else if (sOperation.Equals("ewsGetAttachment"))
 			{
-				r.yh("AttachmentIds", _oRequest.nU("AttachmentIds"));
-				r.yh("IncludeMimeContent", _oRequest.nU("IncludeMimeContent"));
-				r.yh("BodyType", _oRequest.nU("BodyType"));
+				r.SetAttribute("AttachmentIds", _oRequest.nU("AttachmentIds"));
+				r.SetAttribute("IncludeMimeContent", _oRequest.nU("IncludeMimeContent"));
+				r.SetAttribute("BodyType", _oRequest.nU("BodyType"));
 			}
             
 		}
@@ -276,15 +276,15 @@ namespace ceo190K
 			}
 			
 			OperationItem oHelper = _oRequest.qJ();
-            oHelper.yh("query:table", base.c);
-            oHelper.yh("connectionobject", y.GetConnectionProperty("connectionobject"));
-			r.yh("url", _oRequest.nU("server"));
+            oHelper.SetAttribute("query:table", base.c);
+            oHelper.SetAttribute("connectionobject", y.GetConnectionProperty("connectionobject"));
+			r.SetAttribute("url", _oRequest.nU("server"));
 			// The attendee tables hold calendar items; GetItem and UpdateItem tell required from
 			// optional attendees by the table name.
-			r.yh("foldername", "calendar");
-			r.yh("tablename", base.c);
-			r.yh("itemid", _oRequest.nU("ItemId"));
-			r.yh("isAttendeesTable", "true");
+			r.SetAttribute("foldername", "calendar");
+			r.SetAttribute("tablename", base.c);
+			r.SetAttribute("itemid", _oRequest.nU("ItemId"));
+			r.SetAttribute("isAttendeesTable", "true");
 
 			// The current attendee list is read first so that the write sends the full list,
 			// keeping attendees the statement does not touch.
@@ -335,7 +335,7 @@ namespace ceo190K
 
 			// The count and indexed name and address values let the request template repeat one
 			// attendee block per entry.
-			r.yh("totalattendees", Convert.ToString(_aAttendees.Size()));
+			r.SetAttribute("totalattendees", Convert.ToString(_aAttendees.Size()));
 
 			// Set the args for each of the attendees which is then looped through in the request template
 			for (int i = 0; i < _aAttendees.Size(); i++)

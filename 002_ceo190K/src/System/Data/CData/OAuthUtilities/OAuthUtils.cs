@@ -83,7 +83,7 @@ namespace System.Data.CData.OAuthUtilities {
 
 		public void SetConfigValue(string key, string value) {
 			if( m_Config != null) {
-				m_Config.yh(key, value);
+				m_Config.SetAttribute(key, value);
 			}
 		}
 
@@ -243,7 +243,7 @@ namespace System.Data.CData.OAuthUtilities {
 			if(m_Config != null) {
 				// Logging settings are best effort, and a failure to store them is ignored.
 				try{
-					m_Config.yh("logfile", value);
+					m_Config.SetAttribute("logfile", value);
 				}
 				catch(Exception) {
 				}
@@ -254,7 +254,7 @@ namespace System.Data.CData.OAuthUtilities {
 		{
 			if(m_Config != null) {
 				try{
-					m_Config.yh("verbosity", value);
+					m_Config.SetAttribute("verbosity", value);
 				}
 				catch(Exception) {
 				}
@@ -264,7 +264,7 @@ namespace System.Data.CData.OAuthUtilities {
 		public void SetHideRequestFromLogFile(bool value) {
 			if(m_Config != null) {
 				try{
-					m_Config.yh("hiderequestfromlogfile", (value?"true":"false") );
+					m_Config.SetAttribute("hiderequestfromlogfile", (value?"true":"false") );
 				}
 				catch(Exception) {
 				}
@@ -1086,8 +1086,8 @@ namespace System.Data.CData.OAuthUtilities {
 		public void ROPCToken(string TokenURL, string UN, string PW, string scope, OrderedNameMap extraParams, bool UsingBasicAuth) {
 
 			// Clears any user and password in the config before the request is built from it.
-			m_Config.yh("password", (string)null);
-			m_Config.yh("user", (string)null);
+			m_Config.SetAttribute("password", (string)null);
+			m_Config.SetAttribute("user", (string)null);
 
 			HttpRequestSettings HttpConfigObj = GetHTTPConfigObj(m_Config);
 			HttpExchange HttpPostData = new HttpExchange(HttpConfigObj);
@@ -1150,7 +1150,7 @@ namespace System.Data.CData.OAuthUtilities {
 			// Gives token requests the pool key "OAuthOputils" only when ns does not report a
 			// positive value for connectionpoolkey.
 			if (aConfig.ns("connectionpoolkey") <= 0) {
-				aConfig.yh("connectionpoolkey", "OAuthOputils");
+				aConfig.SetAttribute("connectionpoolkey", "OAuthOputils");
 			}
 			return new HttpRequestSettings(aConfig);
 		}
