@@ -92,7 +92,7 @@ namespace ceo190K {
 				OperationItem[] outputs = Data.RunProcedure(Procedure(Named(exec.GetSPName(), Graph)), parser, values);
 				List<ColumnInfo> columns = new List<ColumnInfo>();
 				foreach (OperationItem row in outputs) {
-					foreach (string output in row.nO()) {
+					foreach (string output in row.Names()) {
 						if (!columns.Exists(c => StringHelpers.EqualsIgnoreCase(c.GetColumnName(), output))) {
 							columns.Add(new ColumnInfo(output, ColumnInfo.DATA_TYPE_VARCHAR, 2000));
 						}
@@ -142,7 +142,7 @@ namespace ceo190K {
 				List<ColumnInfo> columns = new List<ColumnInfo>(Selected(parser.GetSelect(), tableColumns));
 				SharePointProvider.RequestParameters pseudo = new SharePointProvider.RequestParameters();
 				pseudo.Add("ispseudocolumn", "true");
-				foreach (string input in inputs ? values.nO() : new string[0]) {
+				foreach (string input in inputs ? values.Names() : new string[0]) {
 					if (!Array.Exists(tableColumns, c => StringHelpers.EqualsIgnoreCase(c.GetColumnName(), input))) {
 						columns.Add(new ColumnInfo(new ColumnInfo(input, ColumnInfo.DATA_TYPE_VARCHAR, 2000), pseudo));
 					}

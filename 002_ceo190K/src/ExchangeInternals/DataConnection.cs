@@ -343,7 +343,7 @@ namespace ceo190K {
 			List<TableInfo> found = new List<TableInfo>();
 			foreach (OperationItem row in RunGraph(procedure, null)) {
 				RequestParameters extra = new RequestParameters();
-				foreach (string name in row.nO()) {
+				foreach (string name in row.Names()) {
 					if (name != "TableName" && name != "Description") {
 						extra.Add(name, row.GetAttribute(name));
 					}
@@ -365,7 +365,7 @@ namespace ceo190K {
 					continue;
 				}
 				RequestParameters extra = new RequestParameters();
-				foreach (string name in row.nO()) {
+				foreach (string name in row.Names()) {
 					if (name.StartsWith("other:") || name == "required" || name == "ispseudocolumn" || name == "References") {
 						extra.Add(name, row.GetAttribute(name));
 					}

@@ -84,7 +84,7 @@ namespace ceo190K {
 			request.ReplaceAttribute("filter", filter ?? "");
 			List<string> ids = new List<string>();
 			foreach (OperationItem item in w.Ug(new FindItemOperation(), request)) {
-				foreach (string name in item.nO()) {
+				foreach (string name in item.Names()) {
 					if (name.EndsWith(":itemid@id", StringComparison.OrdinalIgnoreCase) && !AL.IsNullOrEmpty(item.GetAttribute(name))) {
 						ids.Add(item.GetAttribute(name));
 					}

@@ -75,9 +75,9 @@ namespace ceo190K {
 				foreach (ColumnInfo info in columns) {
 					if (!StringHelpers.EqualsIgnoreCase(info.GetColumnName(), column.GetColumnName()) || info.GetIsReadonly()) continue;
 					string name = AL.DefaultIfEmpty(info.GetExtraInfo("other:internalcolumnname"), info.GetColumnName());
-					w.yq("propertyname", name);
-					w.yq("propertyvalue", column.IsValueNull() ? "" : column.EvaluateValue().GetValueAsString(""));
-					w.yq("propertytype", AL.DefaultIfEmpty(info.GetExtraInfo("other:internaldatatype"), j(info.GetDataType())));
+					w.AddIndexed("propertyname", name);
+					w.AddIndexed("propertyvalue", column.IsValueNull() ? "" : column.EvaluateValue().GetValueAsString(""));
+					w.AddIndexed("propertytype", AL.DefaultIfEmpty(info.GetExtraInfo("other:internaldatatype"), j(info.GetDataType())));
 				}
 			}
 		}
@@ -89,7 +89,7 @@ namespace ceo190K {
 				output.nk(row.nc());
 				output.nz(row.nt());
 			}
-			foreach (string name in row.nO()) {
+			foreach (string name in row.Names()) {
 				output.ReplaceAttribute(name, row.GetAttribute(name));
 			}
 			output.ReplaceAttribute("@affectedrows", "1");

@@ -166,13 +166,13 @@ namespace ceo190K {
 		/// <summary>The message an error body carries at the request's message paths (messagepath#, with codepath#), else the body.</summary>
 		private string Error(string text) {
 			OperationItem s = settings.settings;
-			if (s.ns("messagepath") == 0) {
+			if (s.CountIndexed("messagepath") == 0) {
 				return text;
 			}
 			List<string> messages = new List<string>();
 			List<string> codes = new List<string>();
-			for (int i = 1; i <= s.ns("messagepath"); i++) messages.Add(s.GetAttribute("messagepath#" + i));
-			for (int i = 1; i <= s.ns("codepath"); i++) codes.Add(s.GetAttribute("codepath#" + i));
+			for (int i = 1; i <= s.CountIndexed("messagepath"); i++) messages.Add(s.GetAttribute("messagepath#" + i));
+			for (int i = 1; i <= s.CountIndexed("codepath"); i++) codes.Add(s.GetAttribute("codepath#" + i));
 			string message = ResponseErrors.l(text, responseContentType.ToLower().Contains("json") ? "JSON" : "XML", "", "", AL.JoinPaths(messages.ToArray()), AL.JoinPaths(codes.ToArray()), null);
 			return AL.IsNullOrEmpty(message) ? text : message;
 		}
@@ -278,7 +278,7 @@ namespace ceo190K {
 				}
 			}
 			// Custom headers of the input (header:name#, header:value#).
-			for (int i = 1; i <= settings.settings.ns("header:name"); i++) {
+			for (int i = 1; i <= settings.settings.CountIndexed("header:name"); i++) {
 				if (!AL.IsNullOrEmpty(settings.settings.GetAttribute("header:name#" + i)) && !WebHeaderCollection.IsRestricted(settings.settings.GetAttribute("header:name#" + i))) {
 					request.Headers[settings.settings.GetAttribute("header:name#" + i)] = settings.settings.GetAttribute("header:value#" + i);
 				}

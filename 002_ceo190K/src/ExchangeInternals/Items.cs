@@ -48,7 +48,7 @@ namespace ceo190K {
 		public void SetAttribute(string name, string value) {
 			if (name.EndsWith("#")) {
 				string baseName = name.Substring(0, name.Length - 1);
-				ReplaceAttribute(baseName + "#" + (ns(baseName) + 1), value);
+				ReplaceAttribute(baseName + "#" + (CountIndexed(baseName) + 1), value);
 				return;
 			}
 			ReplaceAttribute(name, value);
@@ -63,12 +63,12 @@ namespace ceo190K {
 		}
 
 		/// <summary>Adds one more indexed value under name.</summary>
-		public void yq(string name, string value) {
+		public void AddIndexed(string name, string value) {
 			SetAttribute(name + "#", value);
 		}
 
 		/// <summary>The count of indexed values name#1..name#n.</summary>
-		public int ns(string name) {
+		public int CountIndexed(string name) {
 			int count = 0;
 			while (values.ContainsKey(name + "#" + (count + 1))) {
 				count++;
@@ -77,8 +77,8 @@ namespace ceo190K {
 		}
 
 		/// <summary>Copies every attribute of another item (replacing those of the same name).</summary>
-		public void nR(OperationItem other) {
-			foreach (string name in other.nO()) {
+		public void CopyFrom(OperationItem other) {
+			foreach (string name in other.Names()) {
 				ReplaceAttribute(name, other.GetAttribute(name));
 			}
 		}
@@ -95,12 +95,12 @@ namespace ceo190K {
 		}
 
 		/// <summary>All attribute names in the order they were set.</summary>
-		public string[] nO() {
+		public string[] Names() {
 			return names.ToArray();
 		}
 
 		/// <summary>The attribute names that match a pattern where '*' stands for any text.</summary>
-		public string[] nJ(string pattern) {
+		public string[] NamesMatching(string pattern) {
 			Regex regex = Wildcard(pattern);
 			List<string> found = new List<string>();
 			foreach (string name in names) {
@@ -151,7 +151,7 @@ namespace ceo190K {
 			return input.GetAttribute(name);
 		}
 		public int ni(string name) {
-			return input.ns(name);
+			return input.CountIndexed(name);
 		}
 		/// <summary>An object the caller put into the context, such as "connection" or "query".</summary>
 		public object nn(string name) {
@@ -220,7 +220,7 @@ namespace ceo190K {
 		/// <summary>Runs an operation on the given input; the items it publishes are published here.</summary>
 		public void Ud(IOperation operation, OperationItem operationInput) {
 			foreach (OperationItem item in Ug(operation, operationInput)) {
-				foreach (string name in item.nO()) {
+				foreach (string name in item.Names()) {
 					Ul(name, item.GetAttribute(name));
 				}
 				qP();
@@ -239,7 +239,7 @@ namespace ceo190K {
 
 		/// <summary>An item holding the values a view shows (readOnly is kept by the caller's contract).</summary>
 		public PublishedItem(ItemView view, bool readOnly) {
-			foreach (string name in view.Item.nO()) {
+			foreach (string name in view.Item.Names()) {
 				ReplaceAttribute(name, view.Item.GetAttribute(name));
 			}
 		}
@@ -278,20 +278,20 @@ namespace ceo190K {
 			item.ReplaceAttribute(name, value);
 		}
 		public int x(string name) {
-			int count = item.ns(name);
+			int count = item.CountIndexed(name);
 			return count > 0 ? count : (item.Has(name) ? 1 : 0);
 		}
 		public ObjectList u(string pattern) {
 			ObjectList found = new ObjectList();
 			if (pattern.IndexOf('*') >= 0) {
-				foreach (string name in item.nJ(pattern)) {
+				foreach (string name in item.NamesMatching(pattern)) {
 					if (name.IndexOf('#') < 0) {
 						found.Add(name);
 					}
 				}
 				return found;
 			}
-			int count = item.ns(pattern);
+			int count = item.CountIndexed(pattern);
 			if (count == 0 && item.Has(pattern)) {
 				found.Add(item.GetAttribute(pattern));
 			}

@@ -45,7 +45,7 @@ namespace ceo190K {
 			Append(query, "client_id", input.GetAttribute("client_id"));
 			Append(query, "redirect_uri", input.GetAttribute("callbackurl"));
 			Append(query, "response_type", "code");
-			foreach (string name in input.nJ("oauthparam:*")) {
+			foreach (string name in input.NamesMatching("oauthparam:*")) {
 				Append(query, name.Substring("oauthparam:".Length), input.GetAttribute(name));
 			}
 			Append(query, "state", input.GetAttribute("State"));
@@ -99,7 +99,7 @@ namespace ceo190K {
 			}
 			OAuthAuthorizationUrlOperation.Append(body, "client_id", input.GetAttribute("client_id"));
 			OAuthAuthorizationUrlOperation.Append(body, "client_secret", input.GetAttribute("client_secret"));
-			foreach (string name in input.nJ("oauthparam:*")) {
+			foreach (string name in input.NamesMatching("oauthparam:*")) {
 				OAuthAuthorizationUrlOperation.Append(body, name.Substring("oauthparam:".Length), input.GetAttribute(name));
 			}
 

@@ -29,8 +29,8 @@ namespace ceo190K {
 			}
 			w.SetAttribute("addHeadersToOutput", "true");
 			if (ddl && AL.IsNullOrEmpty(ddd.GetConnectionProperty("_sapcsrftoken"))) {
-				w.yq("header:name", "X-CSRF-Token");
-				w.yq("header:value", "Fetch");
+				w.AddIndexed("header:name", "X-CSRF-Token");
+				w.AddIndexed("header:value", "Fetch");
 			}
 			context.ci(new ODataServiceDocumentOperation(), w, this);
 		}

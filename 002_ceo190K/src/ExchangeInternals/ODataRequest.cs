@@ -141,7 +141,7 @@ namespace ceo190K {
 				output.nk((OrderedNameMap)row.nc());
 				output.nz((ObjectList)row.nt());
 			} else {
-				foreach (string name in row.nO()) {
+				foreach (string name in row.Names()) {
 					output.ReplaceAttribute(name, row.GetAttribute(name));
 				}
 			}
@@ -259,9 +259,9 @@ namespace ceo190K {
 		public static string L(OperationItem request, OperationItem response) {
 			TextBuilder query = new TextBuilder();
 			string url = "";
-			for (int r = 1; r <= response.ns("responseheader:name"); r++) {
+			for (int r = 1; r <= response.CountIndexed("responseheader:name"); r++) {
 				string responseValue = response.GetAttribute("responseheader:value#" + r);
-				for (int h = 1; h <= request.ns("odata:header_name"); h++) {
+				for (int h = 1; h <= request.CountIndexed("odata:header_name"); h++) {
 					if (!StringHelpers.EqualsIgnoreCase(responseValue, request.GetAttribute("odata:header_name#" + h))) continue;
 					string headerValue = request.GetAttribute("odata:header_value#" + h);
 					if (AL.IsNullOrEmpty(headerValue)) {
@@ -283,10 +283,10 @@ namespace ceo190K {
 
 		/// <summary>Keeps what a response's headers give the connection: the CSRF token, the cookies, the OData version.</summary>
 		public static void S(bool refresh, ExchangeDataConnection connection, OperationItem response) {
-			if ((!refresh || !AL.IsNullOrEmpty(connection.GetConnectionProperty("_sapcsrftoken"))) && !AL.IsNullOrEmpty(connection.GetConnectionProperty("_DetectedODataVersion")) || response.ns("odata:header_name") == 0) {
+			if ((!refresh || !AL.IsNullOrEmpty(connection.GetConnectionProperty("_sapcsrftoken"))) && !AL.IsNullOrEmpty(connection.GetConnectionProperty("_DetectedODataVersion")) || response.CountIndexed("odata:header_name") == 0) {
 				return;
 			}
-			for (int index = 1; index <= response.ns("odata:header_name"); index++) {
+			for (int index = 1; index <= response.CountIndexed("odata:header_name"); index++) {
 				string name = response.GetAttribute("odata:header_name#" + index);
 				string value = response.GetAttribute("odata:header_value#" + index);
 				if (AL.IsNullOrEmpty(connection.GetConnectionProperty("_sapcsrftoken")) && StringHelpers.EqualsIgnoreCase(name, "X-CSRF-Token")) {

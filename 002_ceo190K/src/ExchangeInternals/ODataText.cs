@@ -101,11 +101,11 @@ namespace ceo190K {
 
 		/// <summary>Gives a request the paths where a response carries its error message and code (messagepath#, codepath#).</summary>
 		public static void SetErrorPaths(OperationItem input, string[] messagePaths, string[] codePaths) {
-			if (input.ns("messagepath") > 0) {
+			if (input.CountIndexed("messagepath") > 0) {
 				return;
 			}
-			foreach (string path in messagePaths) input.yq("messagepath", path);
-			foreach (string path in codePaths) input.yq("codepath", path);
+			foreach (string path in messagePaths) input.AddIndexed("messagepath", path);
+			foreach (string path in codePaths) input.AddIndexed("codepath", path);
 		}
 	}
 

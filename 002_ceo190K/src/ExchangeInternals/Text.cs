@@ -249,7 +249,7 @@ namespace ceo190K {
 		}
 		/// <summary>Copies every attribute of one item into another; overwrite replaces values already there.</summary>
 		public static void CopyAttributes(OperationItem source, OperationItem target, bool overwrite) {
-			foreach (string name in source.nO()) {
+			foreach (string name in source.Names()) {
 				if (overwrite || IsNullOrEmpty(target.GetAttribute(name))) {
 					target.ReplaceAttribute(name, source.GetAttribute(name));
 				}

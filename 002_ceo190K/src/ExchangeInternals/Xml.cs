@@ -79,7 +79,7 @@ namespace ceo190K {
 		/// <summary>Publishes each item to the context.</summary>
 		public void I() {
 			foreach (OperationItem row in rows) {
-				foreach (string name in row.nO()) {
+				foreach (string name in row.Names()) {
 					context.Ul(name, row.GetAttribute(name));
 				}
 				context.qP();

@@ -592,7 +592,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     
     // With only the metadata row, there are no ids, and the range is treated as complete.
     if (results.Length > 1) { //more than one result
-      string[] schema=results[1].nO();
+      string[] schema=results[1].Names();
       foreach(string name in schema){
         if(name.EndsWith(":itemid@id")){
           idColumn=name;
@@ -675,8 +675,8 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 			}
     }
 		
-		if(result.nJ("*:*_recurrence_interval").Length>0){
-			string name=result.nJ("*:*_interval")[0];
+		if(result.NamesMatching("*:*_recurrence_interval").Length>0){
+			string name=result.NamesMatching("*:*_interval")[0];
 			if(!AL.IsNullOrEmpty(name)){
 				result.SetAttribute("ews:Recurrence_Interval",result.GetAttribute(name));
 				// The type name is the element name with the 4-character prefix and the
@@ -685,8 +685,8 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 			}
 		}
 		
-		if(result.nJ("*:*_recurrence_startdate").Length>0){
-			string name=result.nJ("*:*_recurrence_startdate")[0];
+		if(result.NamesMatching("*:*_recurrence_startdate").Length>0){
+			string name=result.NamesMatching("*:*_recurrence_startdate")[0];
 			if(!AL.IsNullOrEmpty(name)){
 				result.SetAttribute("ews:Recurrence_StartDate",result.GetAttribute(name));
 				// This uses the same trimming as the interval above, with the 21-character

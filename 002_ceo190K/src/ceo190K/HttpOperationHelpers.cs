@@ -79,11 +79,11 @@ namespace ceo190K {
 		}
 		public static HttpRequestSettings r(OperationContext context) {
 			OperationItem settings = context.qa();
-			bool pooled = settings.ns("connectionpoolkey") > 0;
+			bool pooled = settings.CountIndexed("connectionpoolkey") > 0;
 			if (!pooled) {
 				settings = context.qJ();
 				settings.SetAttribute("connectionpoolkey", "HttpOps");
-				settings.nR(context.qa());
+				settings.CopyFrom(context.qa());
 			}
 
 			return new HttpRequestSettings(settings);

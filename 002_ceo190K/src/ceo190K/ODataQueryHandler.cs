@@ -392,7 +392,7 @@ namespace ceo190K {
             TextBuilder collections = new TextBuilder();
             // New mappings are appended after any existing elementmap entries, so the earlier
             // entries stay in place.
-            int index = parameters.ns("elementmap:path");
+            int index = parameters.CountIndexed("elementmap:path");
             foreach (ColumnInfo column in columns) {
                 if (isNavigation && column.GetIsKey()) {
                     if (!AL.IsNullOrEmpty(column.GetExtraInfo("other:internalcolumnname")) && !AL.IsNullOrEmpty(column.GetExtraInfo("other:parententityset"))) {
@@ -411,8 +411,8 @@ namespace ceo190K {
                 // Column names containing brackets are recorded with their lowercase form, to be
                 // renamed when results are read.
                 if (column.GetColumnName().IndexOf('[') > -1 || column.GetColumnName().IndexOf(']') > -1) {
-                    parameters.yq("renamepath", column.GetColumnName());
-                    parameters.yq("rename", column.GetColumnName().ToLower());
+                    parameters.AddIndexed("renamepath", column.GetColumnName());
+                    parameters.AddIndexed("rename", column.GetColumnName().ToLower());
                 }
             }
             parameters.SetAttribute("collections", collections.ToString());

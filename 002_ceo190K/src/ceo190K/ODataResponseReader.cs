@@ -182,7 +182,7 @@ namespace ceo190K {
             // Every "parentid:*" setting is stored under its key with the first 9 characters
             // removed. That is the length of "parentid:", so "parentid:Orders" is stored as
             // "Orders".
-            string[] parentIdKeys = settings.qa().nJ("parentid:*");
+            string[] parentIdKeys = settings.qa().NamesMatching("parentid:*");
             string key;
             foreach (string entry in parentIdKeys) {
                 key = entry;

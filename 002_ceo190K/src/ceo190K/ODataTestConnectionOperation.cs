@@ -10,8 +10,8 @@ namespace ceo190K {
 			w.SetAttribute("addHeadersToOutput", "true");
 			bool check = !ddl || !AL.IsNullOrEmpty(ddd.GetConnectionProperty("_sapcsrftoken"));
 			if (!check) {
-				w.yq("header:name", "X-CSRF-Token");
-				w.yq("header:value", "Fetch");
+				w.AddIndexed("header:name", "X-CSRF-Token");
+				w.AddIndexed("header:value", "Fetch");
 			}
 
 			context.ci((IOperation)new ODataServiceDocumentOperation(), w, (IItemSink)this);
@@ -29,7 +29,7 @@ namespace ceo190K {
 			return info.ToString();
 		}
 		public virtual void Ut(OperationItem response) {
-			bool check = response.ns("href") != 0 || m;
+			bool check = response.CountIndexed("href") != 0 || m;
 			if (!check) {
 				throw ODataErrors.V("Test Connection", "The server did not return any tables.", new object[0]);
 			}

@@ -765,8 +765,8 @@ namespace ceo190K {
         
         public static void K(OperationItem outputs)
         {
-            outputs.yq("errormessagepath", "/json/error_description");
-            outputs.yq("errorcodepath", "/json/error_codes");
+            outputs.AddIndexed("errormessagepath", "/json/error_description");
+            outputs.AddIndexed("errorcodepath", "/json/error_codes");
         }
 
         protected internal override void Fn(OperationContext inputs, OperationItem outputs)

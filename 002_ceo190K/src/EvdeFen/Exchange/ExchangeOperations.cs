@@ -221,7 +221,7 @@ namespace ceo190K
 
 			// Only outputs prefixed "ews:" are copied back, with the four-character prefix cut
 			// off; empty values are skipped so they do not overwrite request values.
-			string[] vals = oOutput.nJ("ews:*");
+			string[] vals = oOutput.NamesMatching("ews:*");
 
 			for (int i = 0; i < vals.Length; i++)
 			{

@@ -1147,9 +1147,9 @@ namespace System.Data.CData.OAuthUtilities {
 			if (aConfig == null) {
 				return null;
 			}
-			// Gives token requests the pool key "OAuthOputils" only when ns does not report a
+			// Gives token requests the pool key "OAuthOputils" only when CountIndexed does not report a
 			// positive value for connectionpoolkey.
-			if (aConfig.ns("connectionpoolkey") <= 0) {
+			if (aConfig.CountIndexed("connectionpoolkey") <= 0) {
 				aConfig.SetAttribute("connectionpoolkey", "OAuthOputils");
 			}
 			return new HttpRequestSettings(aConfig);
