@@ -32,7 +32,7 @@ namespace Exchange.Tests {
 			using (LocalEws ews = new LocalEws(request => FindItemResponse)) {
 				OperationItem input = Input(ews.Url);
 				input.SetAttribute("filter", "<t:IsEqualTo><t:FieldURI FieldURI=\"calendar:IsRecurring\" /><t:FieldURIOrConstant><t:Constant Value=\"true\" /></t:FieldURIOrConstant></t:IsEqualTo>");
-				OperationItem[] rows = new OperationContext(new OperationItem()).Ug(new FindItemOperation(), input);
+				OperationItem[] rows = new OperationContext(new OperationItem()).RunAndCollect(new FindItemOperation(), input);
 
 				Assert.Contains("<m:FindItem Traversal=\"Shallow\">", ews.LastRequest);
 				Assert.Contains("<m:Restriction><t:IsEqualTo><t:FieldURI FieldURI=\"calendar:IsRecurring\" />", ews.LastRequest);
@@ -51,7 +51,7 @@ namespace Exchange.Tests {
 		public void FindItemRaisesTheServerResponseCode() {
 			string error = FindItemResponse.Replace("ResponseClass=\"Success\"><m:ResponseCode>NoError", "ResponseClass=\"Error\"><m:MessageText>The folder was not found.</m:MessageText><m:ResponseCode>ErrorFolderNotFound");
 			using (LocalEws ews = new LocalEws(request => error)) {
-				Exception ex = Assert.ThrowsAny<Exception>(() => new OperationContext(new OperationItem()).Ug(new FindItemOperation(), Input(ews.Url)));
+				Exception ex = Assert.ThrowsAny<Exception>(() => new OperationContext(new OperationItem()).RunAndCollect(new FindItemOperation(), Input(ews.Url)));
 				Assert.Contains("The folder was not found.", ex.Message);
 			}
 		}
@@ -66,7 +66,7 @@ namespace Exchange.Tests {
 				OperationItem input = Input(ews.Url);
 				input.SetAttribute("itemid", "AAA1");
 				input.SetAttribute("itemchangekey", "CK1");
-				OperationItem[] rows = new OperationContext(new OperationItem()).Ug(new ExchangeSendItem(), input);
+				OperationItem[] rows = new OperationContext(new OperationItem()).RunAndCollect(new ExchangeSendItem(), input);
 
 				Assert.Contains("<m:SendItem SaveItemToFolder=\"true\">", ews.LastRequest);
 				Assert.Contains("<t:ItemId Id=\"AAA1\" ChangeKey=\"CK1\" />", ews.LastRequest);

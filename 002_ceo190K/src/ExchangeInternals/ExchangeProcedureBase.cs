@@ -23,10 +23,10 @@ namespace ceo190K {
 
 		protected internal void B(OperationContext context, bool hasTable) {
 			w = context;
-			y = (IDataConnection)context.nn("connection");
-			O = (SqlParser)context.nn("query");
-			r = context.qJ();
-			AL.CopyAttributes(context.qa(), r, true);
+			y = (IDataConnection)context.GetObject("connection");
+			O = (SqlParser)context.GetObject("query");
+			r = context.NewItem();
+			AL.CopyAttributes(context.Input(), r, true);
 			if (!hasTable || O == null) {
 				return;
 			}
@@ -77,13 +77,13 @@ namespace ceo190K {
 
 		/// <summary>The ids of the items a FindItem with this restriction returns, joined by commas.</summary>
 		protected internal string x(string table, string filter) {
-			OperationItem request = w.qJ();
+			OperationItem request = w.NewItem();
 			AL.CopyAttributes(r, request, true);
 			request.ReplaceAttribute("foldername", table.ToLower());
 			request.ReplaceAttribute("select", "itemid");
 			request.ReplaceAttribute("filter", filter ?? "");
 			List<string> ids = new List<string>();
-			foreach (OperationItem item in w.Ug(new FindItemOperation(), request)) {
+			foreach (OperationItem item in w.RunAndCollect(new FindItemOperation(), request)) {
 				foreach (string name in item.Names()) {
 					if (name.EndsWith(":itemid@id", StringComparison.OrdinalIgnoreCase) && !AL.IsNullOrEmpty(item.GetAttribute(name))) {
 						ids.Add(item.GetAttribute(name));
@@ -95,7 +95,7 @@ namespace ceo190K {
 
 		/// <summary>The change key of one item, read with GetItem.</summary>
 		protected internal string j(string table, string itemId) {
-			OperationItem request = w.qJ();
+			OperationItem request = w.NewItem();
 			AL.CopyAttributes(r, request, true);
 			request.ReplaceAttribute("foldername", table.ToLower());
 			request.ReplaceAttribute("itemid", itemId);
@@ -104,7 +104,7 @@ namespace ceo190K {
 			request.SetAttribute("fieldotherxpath#", N(table) + "/ItemId@ChangeKey");
 			request.SetAttribute("fielduri#", "item:ItemId");
 			request.SetAttribute("fieldindex#", "");
-			foreach (OperationItem item in w.Ug(new GetItemOperation(), request)) {
+			foreach (OperationItem item in w.RunAndCollect(new GetItemOperation(), request)) {
 				if (!AL.IsNullOrEmpty(item.GetAttribute("ews:ChangeKey"))) {
 					return item.GetAttribute("ews:ChangeKey");
 				}
@@ -114,13 +114,13 @@ namespace ceo190K {
 
 		/// <summary>The change key of a folder, read with GetFolder.</summary>
 		protected internal string GetFolderChangeKey(string table, string folderId) {
-			OperationItem request = w.qJ();
+			OperationItem request = w.NewItem();
 			AL.CopyAttributes(r, request, true);
 			request.ReplaceAttribute("foldername", table.ToLower());
 			request.ReplaceAttribute("folderid", folderId);
 			request.SetAttribute("fieldname#", "FolderChangeKey");
 			request.SetAttribute("fieldotherxpath#", "/Folders/Folder/FolderId@ChangeKey");
-			foreach (OperationItem item in w.Ug(new GetFolderOperation(), request)) {
+			foreach (OperationItem item in w.RunAndCollect(new GetFolderOperation(), request)) {
 				if (!AL.IsNullOrEmpty(item.GetAttribute("ews:FolderChangeKey"))) {
 					return item.GetAttribute("ews:FolderChangeKey");
 				}

@@ -27,7 +27,7 @@ namespace ceo190K {
 			L(h);
 			GraphQueryTranslator translator = new GraphQueryTranslator();
 			translator.u(h);
-			SqlParser query = (SqlParser)h.nn("query");
+			SqlParser query = (SqlParser)h.GetObject("query");
 			translator.p(query.GetSelect().GetCriteria());
 			ddq = translator;
 			v = ddr = translator.B();
@@ -51,7 +51,7 @@ namespace ceo190K {
 			L(h);
 			t = new GraphQueryTranslator();
 			t.u(h);
-			SqlParser query = (SqlParser)h.nn("query");
+			SqlParser query = (SqlParser)h.GetObject("query");
 			table = query.GetStatement().GetTableName();
 			if (query.GetStatement().GetCriteria() != null) {
 				t.p(query.GetStatement().GetCriteria());
@@ -83,7 +83,7 @@ namespace ceo190K {
 		}
 
 		public void Ut(OperationItem row) {
-			OperationItem output = dcy.qX();
+			OperationItem output = dcy.Output();
 			if (row.ne()) {
 				output.nv(true);
 				output.nk(row.nc());
@@ -93,7 +93,7 @@ namespace ceo190K {
 				output.ReplaceAttribute(name, row.GetAttribute(name));
 			}
 			output.ReplaceAttribute("@affectedrows", "1");
-			dcy.qP();
+			dcy.Publish();
 		}
 
 		public string c() {
@@ -126,8 +126,8 @@ namespace ceo190K {
 		protected override void Send(ODataService service) {
 			w.SetAttribute("id", t.B());
 			service.W("DELETE");
-			dcy.Ul("@affectedrows", "1");
-			dcy.qP();
+			dcy.SetOutput("@affectedrows", "1");
+			dcy.Publish();
 		}
 	}
 
@@ -138,7 +138,7 @@ namespace ceo190K {
 			new string[] { "Groups", "group" }, new string[] { "MailFolders", "mailFolder" }, new string[] { "Messages", "message" }, new string[] { "Users", "user" } };
 
 		public void R(OperationContext output) {
-			string root = GraphHelpers.V((ExchangeDataConnection)output.nn("connection"));
+			string root = GraphHelpers.V((ExchangeDataConnection)output.GetObject("connection"));
 			foreach (string[] table in tables) {
 				GraphListViewsProcedure.i(output, table[0], root + table[0].ToLower(), "EntitySet", table[1], null, null);
 			}
@@ -153,7 +153,7 @@ namespace ceo190K {
 	internal class GraphListColumnsProcedure : ODataMetadataBuilder, IOperation {
 		public new void R(OperationContext context) {
 			L(context);
-			string table = context.nU("tablename");
+			string table = context.GetInput("tablename");
 			TableInfo info = QueryHelpers.FindTable(context, table, true);
 			entityTypeName = AL.DefaultIfEmpty(info.GetExtraInfo("entity"), table);
 			odataTableName = table;
@@ -171,7 +171,7 @@ namespace ceo190K {
 
 		internal static OperationItem Outputs(OperationContext context) {
 			OperationItem outputs = new OperationItem();
-			AL.CopyAttributes(context.qa(), outputs, true);
+			AL.CopyAttributes(context.Input(), outputs, true);
 			if (AL.IsNullOrEmpty(outputs.GetAttribute("scope"))) {
 				outputs.ReplaceAttribute("scope", "https://graph.microsoft.com/.default offline_access");
 			}

@@ -128,9 +128,9 @@ namespace ceo190K {
 	}
 
 	/// <summary>
-	/// The context an operation runs in: its input item (nU, ni, Un read it) and the items it
-	/// publishes (Ul sets a value on the current output item, qP publishes it). Published items go
-	/// to the sink given to ci, or are collected for Ug.
+	/// The context an operation runs in: its input item (GetInput, CountInput, GetInputAt read it) and the items it
+	/// publishes (SetOutput sets a value on the current output item, Publish publishes it). Published items go
+	/// to the sink given to Run, or are collected for RunAndCollect.
 	/// </summary>
 	internal class OperationContext {
 		private readonly OperationItem input;
@@ -147,52 +147,52 @@ namespace ceo190K {
 			this.current = new PublishedItem();
 		}
 
-		public string nU(string name) {
+		public string GetInput(string name) {
 			return input.GetAttribute(name);
 		}
-		public int ni(string name) {
+		public int CountInput(string name) {
 			return input.CountIndexed(name);
 		}
 		/// <summary>An object the caller put into the context, such as "connection" or "query".</summary>
-		public object nn(string name) {
+		public object GetObject(string name) {
 			object value;
 			return objects.TryGetValue(name, out value) ? value : null;
 		}
 		public void Put(string name, object value) {
 			objects[name] = value;
 		}
-		public string Un(string name, int index) {
+		public string GetInputAt(string name, int index) {
 			return input.GetAttribute(name + "#" + (index + 1));
 		}
-		public OperationItem qa() {
+		public OperationItem Input() {
 			return input;
 		}
-		/// <summary>The output item being filled (qP publishes it).</summary>
-		public OperationItem qX() {
+		/// <summary>The output item being filled (Publish publishes it).</summary>
+		public OperationItem Output() {
 			return current;
 		}
-		public OperationItem qJ() {
+		public OperationItem NewItem() {
 			return new OperationItem();
 		}
-		public void Ul(string name, string value) {
+		public void SetOutput(string name, string value) {
 			current.SetAttribute(name, value);
 		}
 		/// <summary>A path an operation names, with its environment variables expanded, as a full path.</summary>
-		public string nF(string path) {
+		public string FullPath(string path) {
 			return System.IO.Path.GetFullPath(Environment.ExpandEnvironmentVariables(path));
 		}
 		/// <summary>Logs a transfer (its title and the length of its content) to the connection's log.</summary>
-		public void Uw(string title, string content) {
-			ExchangeDataConnection connection = nn("connection") as ExchangeDataConnection;
+		public void LogTransfer(string title, string content) {
+			ExchangeDataConnection connection = GetObject("connection") as ExchangeDataConnection;
 			if (connection != null) {
 				connection.Log(title + " (" + (content ?? "").Length + " characters)");
 			}
 		}
 		/// <summary>Sets an indexed value (0 is name#1) of the output item.</summary>
-		public void ct(string name, string value, int index) {
+		public void SetOutputAt(string name, string value, int index) {
 			current.ch(name, value, index);
 		}
-		public void qP() {
+		public void Publish() {
 			OperationItem item = current;
 			current = new PublishedItem();
 			if (sink != null) {
@@ -214,19 +214,19 @@ namespace ceo190K {
 		public OperationItem[] Published() {
 			return published.ToArray();
 		}
-		public void ci(IOperation operation, OperationItem operationInput, IItemSink operationSink) {
+		public void Run(IOperation operation, OperationItem operationInput, IItemSink operationSink) {
 			operation.R(Child(operationInput, operationSink));
 		}
 		/// <summary>Runs an operation on the given input; the items it publishes are published here.</summary>
-		public void Ud(IOperation operation, OperationItem operationInput) {
-			foreach (OperationItem item in Ug(operation, operationInput)) {
+		public void RunAndPublish(IOperation operation, OperationItem operationInput) {
+			foreach (OperationItem item in RunAndCollect(operation, operationInput)) {
 				foreach (string name in item.Names()) {
-					Ul(name, item.GetAttribute(name));
+					SetOutput(name, item.GetAttribute(name));
 				}
-				qP();
+				Publish();
 			}
 		}
-		public OperationItem[] Ug(IOperation operation, OperationItem operationInput) {
+		public OperationItem[] RunAndCollect(IOperation operation, OperationItem operationInput) {
 			OperationContext child = Child(operationInput, null);
 			operation.R(child);
 			return child.Published();

@@ -36,7 +36,7 @@ namespace ceo190K {
 	/// </summary>
 	internal class OAuthAuthorizationUrlOperation : IOperation {
 		public void R(OperationContext context) {
-			OperationItem input = context.qa();
+			OperationItem input = context.Input();
 			string url = input.GetAttribute("OAuthAuthorizationUrl");
 			if (AL.IsNullOrEmpty(url)) {
 				throw OAuthErrors.E("GetOAuthAuthorizationURL", "The OAuthAuthorizationUrl must be specified.");
@@ -49,8 +49,8 @@ namespace ceo190K {
 				Append(query, name.Substring("oauthparam:".Length), input.GetAttribute(name));
 			}
 			Append(query, "state", input.GetAttribute("State"));
-			context.Ul("URL", url + (url.IndexOf('?') < 0 ? "?" : "&") + query);
-			context.qP();
+			context.SetOutput("URL", url + (url.IndexOf('?') < 0 ? "?" : "&") + query);
+			context.Publish();
 		}
 
 		internal static void Append(StringBuilder query, string name, string value) {
@@ -75,7 +75,7 @@ namespace ceo190K {
 	/// </summary>
 	internal class OAuthAccessTokenOperation : IOperation {
 		public void R(OperationContext context) {
-			OperationItem input = context.qa();
+			OperationItem input = context.Input();
 			string grant = AL.DefaultIfEmpty(input.GetAttribute("granttype"), "CODE").ToUpperInvariant();
 			StringBuilder body = new StringBuilder();
 			switch (grant) {
@@ -123,14 +123,14 @@ namespace ceo190K {
 				string message = token != null && token.TryGetValue("error_description", out error) ? Convert.ToString(error) : response;
 				throw OAuthErrors.E("GetOAuthAccessToken", message);
 			}
-			context.Ul("OAuthAccessToken", Convert.ToString(value));
+			context.SetOutput("OAuthAccessToken", Convert.ToString(value));
 			if (token.TryGetValue("refresh_token", out value)) {
-				context.Ul("OAuthRefreshToken", Convert.ToString(value));
+				context.SetOutput("OAuthRefreshToken", Convert.ToString(value));
 			}
 			if (token.TryGetValue("expires_in", out value)) {
-				context.Ul("ExpiresIn", Convert.ToString(value));
+				context.SetOutput("ExpiresIn", Convert.ToString(value));
 			}
-			context.qP();
+			context.Publish();
 		}
 
 		public string c() {

@@ -6,7 +6,7 @@ namespace ceo190K {
 	/// <summary>The tables, columns and criteria values the OData layer asks for, from the operation's connection.</summary>
 	internal static partial class QueryHelpers {
 		private static ExchangeDataConnection Connection(OperationContext context) {
-			return (ExchangeDataConnection)context.nn("connection");
+			return (ExchangeDataConnection)context.GetObject("connection");
 		}
 
 		/// <summary>A table (or view) by name; unknown: null, or with strict an error.</summary>
@@ -126,7 +126,7 @@ namespace ceo190K {
 		public void R(OperationContext context) {
 			this.C = new ODataService(context);
 			this.H(context);
-			this.C.m(context.nU("url"), AL.DefaultIfEmpty(context.nU("urltype"), "direct"), context.nU("method"));
+			this.C.m(context.GetInput("url"), AL.DefaultIfEmpty(context.GetInput("urltype"), "direct"), context.GetInput("method"));
 		}
 
 		public string c() {

@@ -134,13 +134,13 @@ namespace ceo190K {
 		protected internal HttpExchange T = null;
 
 		protected internal string n(OperationContext context, string body, string method, string url, string contentType, bool readHeaders, bool readCookies) {
-			HttpRequestSettings request = new HttpRequestSettings(context.qa());
+			HttpRequestSettings request = new HttpRequestSettings(context.Input());
 			request.lM(url);
 			request.Method(method);
 			request.xi(AL.DefaultIfEmpty(contentType, "application/json"));
 			request.u("application/json");
-			if (!AL.IsNullOrEmpty(context.nU("cookies"))) {
-				request.A("Cookie", context.nU("cookies").Replace("\r\n", "; "));
+			if (!AL.IsNullOrEmpty(context.GetInput("cookies"))) {
+				request.A("Cookie", context.GetInput("cookies").Replace("\r\n", "; "));
 			}
 			T = new HttpExchange(request);
 			T.r(body);

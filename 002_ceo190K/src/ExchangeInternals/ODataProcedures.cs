@@ -32,7 +32,7 @@ namespace ceo190K {
 				w.AddIndexed("header:name", "X-CSRF-Token");
 				w.AddIndexed("header:value", "Fetch");
 			}
-			context.ci(new ODataServiceDocumentOperation(), w, this);
+			context.Run(new ODataServiceDocumentOperation(), w, this);
 		}
 
 		public string c() {
@@ -48,23 +48,23 @@ namespace ceo190K {
 			string name = row.GetAttribute("name");
 			string title = AL.DefaultIfEmpty(row.GetAttribute("title"), name);
 			if (!seenNames.Contains(title) && !AL.IsNullOrEmpty(kind) && (kind.Equals("EntitySet") || kind.Equals("Singleton"))) {
-				dcy.Ul("TableName", bL(useSimpleNames ? AL.LastNamePart(title) : title));
-				dcy.Ul("other:TableRealName", name);
+				dcy.SetOutput("TableName", bL(useSimpleNames ? AL.LastNamePart(title) : title));
+				dcy.SetOutput("other:TableRealName", name);
 				string href = row.GetAttribute("href");
 				if (AL.IsNullOrEmpty(href)) {
 					href = entityBaseUrl + AL.EscapeUrl(name);
 				}
-				dcy.Ul("other:TableHref", href);
-				dcy.Ul("other:TableKind", kind);
-				dcy.Ul("other:ContentType", contentType);
+				dcy.SetOutput("other:TableHref", href);
+				dcy.SetOutput("other:TableKind", kind);
+				dcy.SetOutput("other:ContentType", contentType);
 				if (allowResourceUrl && !AL.IsNullOrEmpty(row.GetAttribute("href")) && AL.DefaultIfEmpty(ddd.GetConnectionProperty("Url"), "").Contains(row.GetAttribute("href"))) {
-					dcy.Ul("other:IsResourceURL", "true");
-					dcy.Ul("Description", "The ResourceUrl table.");
+					dcy.SetOutput("other:IsResourceURL", "true");
+					dcy.SetOutput("Description", "The ResourceUrl table.");
 				} else {
-					dcy.Ul("other:IsResourceURL", "false");
+					dcy.SetOutput("other:IsResourceURL", "false");
 				}
 				seenNames.Add(name);
-				dcy.qP();
+				dcy.Publish();
 			}
 			if (!AL.IsNullOrEmpty(row.GetAttribute("_odataserviceurl"))) {
 				ddd.SetConnectionProperty("_odataserviceurl", row.GetAttribute("_odataserviceurl"));

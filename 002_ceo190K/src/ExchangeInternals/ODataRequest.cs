@@ -34,9 +34,9 @@ namespace ceo190K {
 		protected internal void L(OperationContext context) {
 			dcy = context;
 			w = new OperationItem();
-			AL.CopyAttributes(context.qa(), w, false);
+			AL.CopyAttributes(context.Input(), w, false);
 			AL.SetErrorPaths(w, ODataErrorPaths.r, ODataErrorPaths.g);
-			ddd = (ExchangeDataConnection)context.nn("connection");
+			ddd = (ExchangeDataConnection)context.GetObject("connection");
 			if (!AL.IsNullOrEmpty(ddd.GetConnectionProperty("DateTimeFormat"))) dateTimeFormat = ddd.GetConnectionProperty("DateTimeFormat");
 			if (!AL.IsNullOrEmpty(ddd.GetConnectionProperty("DateFormat"))) dateFormat = ddd.GetConnectionProperty("DateFormat");
 			if (!AL.IsNullOrEmpty(ddd.GetConnectionProperty("DateTimeOffsetFormat"))) dateTimeOffsetFormat = ddd.GetConnectionProperty("DateTimeOffsetFormat");
@@ -135,7 +135,7 @@ namespace ceo190K {
 		/// the time zone, the reflected values, and "count|next link" as rows@next when more rows follow.
 		/// </summary>
 		protected internal virtual void i(OperationItem row, bool remap, TypedHashtable<string, string> aliases, string rootName, string nextLink, int count, bool hasMore, int maxRows, TypedHashtable<string, string> extras, SimpleList<string> dateTimeColumns) {
-			OperationItem output = dcy.qX();
+			OperationItem output = dcy.Output();
 			if (row.ne()) {
 				output.nv(true);
 				output.nk((OrderedNameMap)row.nc());
@@ -181,13 +181,13 @@ namespace ceo190K {
 			}
 			if (!(count >= maxRows && maxRows > 0)) {
 				foreach (object key in extras.Keys) {
-					dcy.Ul((string)key, extras.Get((string)key));
+					dcy.SetOutput((string)key, extras.Get((string)key));
 				}
 				if (!AL.IsNullOrEmpty(nextLink) && hasMore) {
-					dcy.Ul("rows@next", count + "|" + nextLink);
+					dcy.SetOutput("rows@next", count + "|" + nextLink);
 				}
 			}
-			dcy.qP();
+			dcy.Publish();
 		}
 
 		/// <summary>The names a response gives the table's columns (their internal names, '.' and '/' as '_', lower case), with the column each stands for; the ETag as etag.</summary>

@@ -261,13 +261,13 @@ namespace ceo190K {
 
 		/// <summary>The OAuth settings of an operation's input.</summary>
 		public static OAuthRequestSettings js(OperationContext context) {
-			return jk(context.qa());
+			return jk(context.Input());
 		}
 
 		/// <summary>Takes a token the context holds when the settings gave none.</summary>
 		public void jN(OperationContext context) {
 			if (AL.IsNullOrEmpty(token)) {
-				token = AL.DefaultIfEmpty(context.nU("oauthaccesstoken"), context.nU("token"));
+				token = AL.DefaultIfEmpty(context.GetInput("oauthaccesstoken"), context.GetInput("token"));
 			}
 		}
 
@@ -353,7 +353,7 @@ namespace ceo190K {
 
 		protected internal void A(OperationContext context) {
 			ct(context);
-			context.qP();
+			context.Publish();
 		}
 	}
 

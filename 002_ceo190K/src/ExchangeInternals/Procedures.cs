@@ -12,7 +12,7 @@ namespace ceo190K {
 		public void R(OperationContext connection) {
 			context = connection;
 			B(context, true);
-			r.SetAttribute("url", context.nU("server"));
+			r.SetAttribute("url", context.GetInput("server"));
 			r.SetAttribute("foldername", base.c.ToLower());
 
 			string inserts = U.p();
@@ -38,7 +38,7 @@ namespace ceo190K {
 				r.SetAttribute("folderid", parentFolderId);
 			}
 			e.Clear();
-			context.ci(new CreateItemOperation(), r, this);
+			context.Run(new CreateItemOperation(), r, this);
 		}
 
 		public string c() {
@@ -52,10 +52,10 @@ namespace ceo190K {
 		}
 
 		public void Ut(OperationItem result) {
-			if (!AL.IsNullOrEmpty(result.GetAttribute("ItemId"))) context.Ul("ItemId", result.GetAttribute("ItemId"));
-			if (!AL.IsNullOrEmpty(result.GetAttribute("ChangeKey"))) context.Ul("ChangeKey", result.GetAttribute("ChangeKey"));
-			context.Ul("@affectedrows", "1");
-			context.qP();
+			if (!AL.IsNullOrEmpty(result.GetAttribute("ItemId"))) context.SetOutput("ItemId", result.GetAttribute("ItemId"));
+			if (!AL.IsNullOrEmpty(result.GetAttribute("ChangeKey"))) context.SetOutput("ChangeKey", result.GetAttribute("ChangeKey"));
+			context.SetOutput("@affectedrows", "1");
+			context.Publish();
 		}
 	}
 
@@ -69,10 +69,10 @@ namespace ceo190K {
 		public void R(OperationContext connection) {
 			context = connection;
 			B(context, true);
-			r.SetAttribute("url", context.nU("server"));
+			r.SetAttribute("url", context.GetInput("server"));
 			r.SetAttribute("foldername", base.c.ToLower());
 
-			string itemIds = context.nU("ItemId");
+			string itemIds = context.GetInput("ItemId");
 			if (AL.IsNullOrEmpty(itemIds)) {
 				itemIds = x(base.c, U.B(r));
 			}
@@ -83,7 +83,7 @@ namespace ceo190K {
 			foreach (string itemId in AL.Split(itemIds, true, ',')) {
 				r.ReplaceAttribute("itemid", itemId);
 				r.ReplaceAttribute("itemchangekey", AL.IsNullOrEmpty(changeKey) ? this.j(base.c, itemId) : changeKey);
-				context.ci(new DeleteItemOperation(), r, this);
+				context.Run(new DeleteItemOperation(), r, this);
 			}
 		}
 
@@ -97,8 +97,8 @@ namespace ceo190K {
 		}
 
 		public void Ut(OperationItem result) {
-			context.Ul("@affectedrows", "1");
-			context.qP();
+			context.SetOutput("@affectedrows", "1");
+			context.Publish();
 		}
 	}
 }

@@ -225,14 +225,14 @@ namespace ceo190K {
 				while (values.Size() < aik.Size()) {
 					values.Add(null);
 				}
-				OperationItem published = settings.qX();
+				OperationItem published = settings.Output();
 				published.nv(true);
 				published.nk(aik);
 				published.nz(values);
 				if (owner != null) {
 					owner.cy(settings);
 				} else {
-					settings.qP();
+					settings.Publish();
 				}
 			}
 		}

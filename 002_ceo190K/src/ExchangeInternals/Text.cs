@@ -245,7 +245,7 @@ namespace ceo190K {
 		}
 		/// <summary>Marks the context's input so that its requests use the platform HTTP client.</summary>
 		public static void UsePlatformHttpClient(OperationContext context, object options) {
-			context.qa().SetAttribute("UsePlatformHTTPClient", "true");
+			context.Input().SetAttribute("UsePlatformHTTPClient", "true");
 		}
 		/// <summary>Copies every attribute of one item into another; overwrite replaces values already there.</summary>
 		public static void CopyAttributes(OperationItem source, OperationItem target, bool overwrite) {

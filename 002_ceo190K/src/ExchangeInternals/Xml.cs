@@ -80,9 +80,9 @@ namespace ceo190K {
 		public void I() {
 			foreach (OperationItem row in rows) {
 				foreach (string name in row.Names()) {
-					context.Ul(name, row.GetAttribute(name));
+					context.SetOutput(name, row.GetAttribute(name));
 				}
-				context.qP();
+				context.Publish();
 			}
 		}
 

@@ -17,28 +17,28 @@ namespace ceo190K {
 				AL.UsePlatformHttpClient( O, null );
 				m.xT( "UsePlatformHTTPClient=true" );
 			}
-			folderName = O.nU( "foldername" );
-			parentFolderName = O.nU( "parentfoldername" );
-			parentFolderId = O.nU( "parentfolderid" );
+			folderName = O.GetInput( "foldername" );
+			parentFolderName = O.GetInput( "parentfoldername" );
+			parentFolderId = O.GetInput( "parentfolderid" );
 			parentFolderXml = "";
 			// A parent folder id takes precedence over a parent folder name. The name is
 			// lowercased before it is passed on. If neither is given, the request is rejected
 			// before anything is sent.
 			flag = AL.IsNullOrEmpty( parentFolderId );
 			if ( !flag ) {
-				parentFolderXml = this.C( parentFolderId, false, O.nU( "platform" ) );
+				parentFolderXml = this.C( parentFolderId, false, O.GetInput( "platform" ) );
 			} else {
 				flag = AL.IsNullOrEmpty( parentFolderName );
 				if ( !flag ) {
-					parentFolderXml = this.C( parentFolderName.ToLower(), true, O.nU( "platform" ) );
+					parentFolderXml = this.C( parentFolderName.ToLower(), true, O.GetInput( "platform" ) );
 				} else {
 					throw new OperationException( "ExchangeError", "ParentFolderName must be specified to create a new folder." );
 				}
 			}
 			// "Exchange_Online" maps to the "Exchange2013_SP1" schema version. Any other platform
 			// value is sent unchanged as the RequestServerVersion.
-			serverVersion = O.nU( "platform" ).Equals( "Exchange_Online" ) ? "Exchange2013_SP1" : O.nU( "platform" );
-			string impersonationHeader = this.Y( O.nU( "ImpersonationUser" ), O.nU( "ImpersonationType" ) );
+			serverVersion = O.GetInput( "platform" ).Equals( "Exchange_Online" ) ? "Exchange2013_SP1" : O.GetInput( "platform" );
+			string impersonationHeader = this.Y( O.GetInput( "ImpersonationUser" ), O.GetInput( "ImpersonationType" ) );
 			string foldersXml = BuildFolderXml( folderName );
 			request = new HttpExchange( m );
 			// Placeholder {4} holds the impersonation header and sits inside soap:Header.
@@ -123,11 +123,11 @@ namespace ceo190K {
 			XmlPathBuilder xml = new XmlPathBuilder();
 			xml.WriteDeclaration( false );
 			string basePath = this.N( folderName );
-			for ( int index = 0; index < O.ni( "fieldname" ); index++ ) {
+			for ( int index = 0; index < O.CountInput( "fieldname" ); index++ ) {
 				// "_Aggregate" is stripped from the name here, before the test below runs.
-				string fieldName = O.Un( "fieldname", index ).Replace( "_Aggregate", "" );
-				string otherXPath = O.Un( "fieldotherxpath", index );
-				string otherIndex = O.Un( "fieldotherindex", index );
+				string fieldName = O.GetInputAt( "fieldname", index ).Replace( "_Aggregate", "" );
+				string otherXPath = O.GetInputAt( "fieldotherxpath", index );
+				string otherIndex = O.GetInputAt( "fieldotherindex", index );
 				// This is a substring test against the whole comma-joined list, not a comparison
 				// of list entries. Any field name contained in that text, including an empty name,
 				// is skipped here. Recurrence fields are not written directly; their values are
@@ -169,7 +169,7 @@ namespace ceo190K {
 					}
 					// {key} is dropped from the element path. The key value is written separately
 					// as an @Key attribute on the element just before the marker.
-					xml.Set( path.Replace( "{key}", "" ), O.Un( "fieldvalue", index ) );
+					xml.Set( path.Replace( "{key}", "" ), O.GetInputAt( "fieldvalue", index ) );
 					flag = AL.IsNullOrEmpty( otherIndex );
 					if ( !flag ) {
 						flag = path.IndexOf( "{key}" ) <= -1;
@@ -218,8 +218,8 @@ namespace ceo190K {
 				AL.UsePlatformHttpClient( O, null );
 				m.xT( "UsePlatformHTTPClient=true" );
 			}
-			folderName = O.nU( "foldername" );
-			folderId = O.nU( "folderid" );
+			folderName = O.GetInput( "foldername" );
+			folderId = O.GetInput( "folderid" );
 			// An explicit folder id wins. Otherwise the folder name is sent as a distinguished
 			// folder id as given, with no validation.
 			if ( !AL.IsNullOrEmpty( folderId ) ) {
@@ -235,9 +235,9 @@ namespace ceo190K {
 				};
 				folderXml = AL.Format( distinguishedTemplate, idValues );
 			}
-			serverVersion = O.nU( "platform" ).Equals( "Exchange_Online" ) ? "Exchange2013_SP1" : O.nU( "platform" );
-			string impersonationHeader = this.Y( O.nU( "ImpersonationUser" ), O.nU( "ImpersonationType" ) );
-			string sendInvitations = O.nU( "sendmeetinginvitations" );
+			serverVersion = O.GetInput( "platform" ).Equals( "Exchange_Online" ) ? "Exchange2013_SP1" : O.GetInput( "platform" );
+			string impersonationHeader = this.Y( O.GetInput( "ImpersonationUser" ), O.GetInput( "ImpersonationType" ) );
+			string sendInvitations = O.GetInput( "sendmeetinginvitations" );
 			string timeZoneHeader = "";
 			// For the Calendar folder, a time zone context is added using the local machine's
 			// standard zone name, so that item times are read in that zone.
@@ -334,10 +334,10 @@ namespace ceo190K {
 			SimpleList < string > usedPaths = new SimpleList < string >();
 			xml.WriteDeclaration( false );
 			string basePath = this.N( folderName );
-			for ( int index = 0; index < O.ni( "fieldname" ); index++ ) {
-				string fieldName = O.Un( "fieldname", index ).Replace( "_Aggregate", "" );
-				string otherXPath = O.Un( "fieldotherxpath", index );
-				string otherIndex = O.Un( "fieldotherindex", index );
+			for ( int index = 0; index < O.CountInput( "fieldname" ); index++ ) {
+				string fieldName = O.GetInputAt( "fieldname", index ).Replace( "_Aggregate", "" );
+				string otherXPath = O.GetInputAt( "fieldotherxpath", index );
+				string otherIndex = O.GetInputAt( "fieldotherindex", index );
 				// This is the same substring test as in the folder builder. An empty field name,
 				// or any fragment of "Recurrence_Type,Recurrence_Duration", skips the field.
 				bool flag = "Recurrence_Type,Recurrence_Duration".IndexOf( fieldName ) >= 0;
@@ -382,7 +382,7 @@ namespace ceo190K {
 						// counting from the bare path.
 						path = string.Concat( parts );
 					}
-					xml.Set( path.Replace( "{key}", "" ), O.Un( "fieldvalue", index ) );
+					xml.Set( path.Replace( "{key}", "" ), O.GetInputAt( "fieldvalue", index ) );
 					usedPaths.Add( path );
 					flag = AL.IsNullOrEmpty( otherIndex );
 					if ( !flag ) {
@@ -487,11 +487,11 @@ namespace ceo190K {
 				m.xT( "UsePlatformHTTPClient=true" );
 			}
 			// The delete type defaults to HardDelete when none is given.
-			deleteType = AL.DefaultIfEmpty( O.nU( "deletetype" ), "HardDelete" );
-			folderName = O.nU( "foldername" );
-			folderId = O.nU( "folderid" );
-			serverVersion = O.nU( "platform" ).Equals( "Exchange_Online" ) ? "Exchange2013_SP1" : O.nU( "platform" );
-			string impersonationHeader = this.Y( O.nU( "ImpersonationUser" ), O.nU( "ImpersonationType" ) );
+			deleteType = AL.DefaultIfEmpty( O.GetInput( "deletetype" ), "HardDelete" );
+			folderName = O.GetInput( "foldername" );
+			folderId = O.GetInput( "folderid" );
+			serverVersion = O.GetInput( "platform" ).Equals( "Exchange_Online" ) ? "Exchange2013_SP1" : O.GetInput( "platform" );
+			string impersonationHeader = this.Y( O.GetInput( "ImpersonationUser" ), O.GetInput( "ImpersonationType" ) );
 			// This is a substring test against the joined list of distinguished names. Any
 			// fragment of that text, or an empty name, passes. A null folder name throws.
 			flag = "calendar,contacts,deleteditems,drafts,inbox,journal,notes,outbox,sentitems,tasks,msgfolderroot,root,junkemail,searchfolders,voicemail,recoverableitemsroot,recoverableitemsdeletions,recoverableitemsversions,recoverableitemspurges,archiveroot,archivemsgfolderroot,archivedeleteditems,archiveinbox,archiverecoverableitemsroot,archiverecoverableitemsdeletions,archiverecoverableitemsversions,archiverecoverableitemspurges,syncissues,conflicts,localfailures,serverfailures,recipientcache,quickcontacts,conversationhistory,todosearch,mycontacts,directory,imcontactlist,peopleconnect,favorites,publicfoldersroot,adminauditlogs".Contains( folderName.ToLower() );

@@ -10,20 +10,20 @@ namespace ceo190K {
                 AL.UsePlatformHttpClient(context, null);
                 m.xT("UsePlatformHTTPClient=true");
             }
-            string deleteType = AL.DefaultIfEmpty(O.nU("deletetype"), "HardDelete");
-            string folderName = O.nU("foldername");
+            string deleteType = AL.DefaultIfEmpty(O.GetInput("deletetype"), "HardDelete");
+            string folderName = O.GetInput("foldername");
             // The item id and change key are XML-escaped because they are placed inside attribute
             // values of the SOAP body built by plain string formatting.
-            string itemId = System.Security.SecurityElement.Escape(O.nU("itemid"));
-            string itemChangeKey = System.Security.SecurityElement.Escape(O.nU("itemchangekey"));
+            string itemId = System.Security.SecurityElement.Escape(O.GetInput("itemid"));
+            string itemChangeKey = System.Security.SecurityElement.Escape(O.GetInput("itemchangekey"));
             // "Exchange_Online" is not sent as a server version; it is replaced with
             // "Exchange2013_SP1", and any other platform value goes into RequestServerVersion
             // unchanged.
-            string platform = O.nU("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : O.nU("platform");
+            string platform = O.GetInput("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : O.GetInput("platform");
             // The attributes depend on the folder name, so this runs before the folder name
             // is validated.
             string deleteAttributes = BuildDeleteAttributes(folderName, deleteType);
-            string impersonationHeader = this.Y(O.nU("ImpersonationUser"), O.nU("ImpersonationType"));
+            string impersonationHeader = this.Y(O.GetInput("ImpersonationUser"), O.GetInput("ImpersonationType"));
             // Validation is a substring test against one comma-joined list, so a fragment such as
             // "box" or "contacts,d" also passes; an empty folder name passes too, because every
             // string contains the empty string.
@@ -97,7 +97,7 @@ namespace ceo190K {
             string attributes = "DeleteType=\"" + System.Security.SecurityElement.Escape(deleteType) + "\"";
             // An empty SendCancellationsMode falls back to SendToNone, so deleting a meeting sends
             // no cancellations unless asked.
-            string cancellations = AL.IsNullOrEmpty(O.nU("SendCancellationsMode")) ? " SendMeetingCancellations=\"SendToNone\"" : " SendMeetingCancellations=\"" + System.Security.SecurityElement.Escape(O.nU("SendCancellationsMode")) + "\"";
+            string cancellations = AL.IsNullOrEmpty(O.GetInput("SendCancellationsMode")) ? " SendMeetingCancellations=\"SendToNone\"" : " SendMeetingCancellations=\"" + System.Security.SecurityElement.Escape(O.GetInput("SendCancellationsMode")) + "\"";
             // The value is spelled "Occurence" with one r, and it goes into the request exactly as
             // written here.
             string taskOccurrences = " AffectedTaskOccurrences=\"SpecifiedOccurenceOnly\"";

@@ -22,7 +22,7 @@ namespace ceo190K
         /// </summary>
         public void H()
         {
-            OperationItem webDataBaseProperties = O.qa();
+            OperationItem webDataBaseProperties = O.Input();
             this.m = new HttpRequestSettings(webDataBaseProperties);
             if (AL.EqualsIgnoreCase(webDataBaseProperties.GetAttribute("AuthScheme"), "OAuth") && !AL.IsNullOrEmpty(webDataBaseProperties.GetAttribute("token")))
             {
@@ -30,13 +30,13 @@ namespace ceo190K
             }
 
             this.m.xf(this.GetConnectionId(this.O));
-            this.m.lM(this.O.nU("server"));
+            this.m.lM(this.O.GetInput("server"));
             this.m.xi("text/xml; charset=utf-8");
-            if (!AL.IsNullOrEmpty(this.O.nU("logfile")))
+            if (!AL.IsNullOrEmpty(this.O.GetInput("logfile")))
             {
                 this.m.xT("TransferredRequest=On");
             }
-            String recordtofile = this.O.nU("recordtofile");
+            String recordtofile = this.O.GetInput("recordtofile");
             if (!AL.IsNullOrEmpty(recordtofile))
             {
                 this.m.xT("RecordToFile=\"" + recordtofile + "\"");
@@ -71,9 +71,9 @@ namespace ceo190K
                             String i2 = (String)selectedfolders[j];
                             if (k.Equals(i2))
                             {
-                                if (!AL.IsNullOrEmpty(this.O.nU("sharedmailboxemail")))
+                                if (!AL.IsNullOrEmpty(this.O.GetInput("sharedmailboxemail")))
                                 {
-                                    b += "        <t:DistinguishedFolderId Id=\"calendar\">\n\t" + "   <t:Mailbox>\n\t     <t:EmailAddress>" + this.O.nU("sharedmailboxemail") + "</t:EmailAddress>\n\t   </t:Mailbox>\n" + "        </t:DistinguishedFolderId>\n";
+                                    b += "        <t:DistinguishedFolderId Id=\"calendar\">\n\t" + "   <t:Mailbox>\n\t     <t:EmailAddress>" + this.O.GetInput("sharedmailboxemail") + "</t:EmailAddress>\n\t   </t:Mailbox>\n" + "        </t:DistinguishedFolderId>\n";
                                 }
                                 else
                                 {
@@ -103,9 +103,9 @@ namespace ceo190K
         private String GetConnectionId(OperationContext OXa)
         {
             String o = null;
-            if (AL.ParseBool(OXa.nU(""), false))
+            if (AL.ParseBool(OXa.GetInput(""), false))
             {
-                o = OXa.nU("connectionid");
+                o = OXa.GetInput("connectionid");
             }
             return o;
         }
@@ -126,7 +126,7 @@ namespace ceo190K
         /// </summary>
         protected internal String K()
         {
-            String a = AL.DefaultIfEmpty(this.O.nU("traversal"), "Shallow");
+            String a = AL.DefaultIfEmpty(this.O.GetInput("traversal"), "Shallow");
             if (!a.Equals("Shallow") && !a.Equals("Deep") && !a.Equals("SoftDeleted"))
             {
                 throw new OperationException("ExchangeError", "Traversal must be be one of [\"Shallow\", \"Deep\", \"SoftDeleted\"].");
@@ -139,30 +139,30 @@ namespace ceo190K
         /// <returns>String</returns>
         public String Q(OperationContext properties)
         {
-            String select = properties.nU("select");
+            String select = properties.GetInput("select");
             String fielduri = "          <t:FieldURI FieldURI=\"{0}\" />\r\n";
             String fieldindex = "          <t:IndexedFieldURI FieldURI=\"{0}\" FieldIndex=\"{1}\" />\r\n";
             select = select.ToLower();
             String b = "";
             if ((select.IndexOf("itemid") > 0 && select.IndexOf("itemchangekey") > 0 && select.Length > "itemid".Length + ",".Length + "itemchangeky".Length) || (select.IndexOf("itemid") > 0 && select.Length > "itemid".Length) || (select.IndexOf("itemchangekey") > 0 && select.Length > "itemchangekey".Length) || select.Length > 0)
             {
-                for (int i = 0; i < properties.ni("fieldname"); i++)
+                for (int i = 0; i < properties.CountInput("fieldname"); i++)
                 {
-                    String fieldname = properties.Un("fieldname", i).ToLower();
-                    if (!AL.IsNullOrEmpty(properties.Un("fielduri", i)) && (select.Equals("*") || select.IndexOf(fieldname) > -1))
+                    String fieldname = properties.GetInputAt("fieldname", i).ToLower();
+                    if (!AL.IsNullOrEmpty(properties.GetInputAt("fielduri", i)) && (select.Equals("*") || select.IndexOf(fieldname) > -1))
                     {
-                        if (AL.IsNullOrEmpty(properties.Un("fieldindex", i)))
+                        if (AL.IsNullOrEmpty(properties.GetInputAt("fieldindex", i)))
                         {
-                            if (b.IndexOf(AL.Format(fielduri, properties.Un("fielduri", i))) < 0)
+                            if (b.IndexOf(AL.Format(fielduri, properties.GetInputAt("fielduri", i))) < 0)
                             {
-                                b += AL.Format(fielduri, properties.Un("fielduri", i));
+                                b += AL.Format(fielduri, properties.GetInputAt("fielduri", i));
                             }
                         }
                         else
                         {
-                            if (b.IndexOf(AL.Format(fieldindex, new String[] { properties.Un("fielduri", i), properties.Un("fieldindex", i) })) < 0)
+                            if (b.IndexOf(AL.Format(fieldindex, new String[] { properties.GetInputAt("fielduri", i), properties.GetInputAt("fieldindex", i) })) < 0)
                             {
-                                b += AL.Format(fieldindex, new String[] { properties.Un("fielduri", i), properties.Un("fieldindex", i) });
+                                b += AL.Format(fieldindex, new String[] { properties.GetInputAt("fielduri", i), properties.GetInputAt("fieldindex", i) });
                             }
                         }
                     }
@@ -253,15 +253,15 @@ namespace ceo190K
         {
             if (AL.IsNullOrEmpty(operation))
             {
-                for (int i = 0; i < updateProperties.ni("fieldname"); i++)
+                for (int i = 0; i < updateProperties.CountInput("fieldname"); i++)
                 {
-                    if (AL.EqualsIgnoreCase(updateProperties.Un("fieldname", i), "Recurrence_Type"))
+                    if (AL.EqualsIgnoreCase(updateProperties.GetInputAt("fieldname", i), "Recurrence_Type"))
                     {
-                        this.D(updateProperties.Un("fieldvalue", i));
+                        this.D(updateProperties.GetInputAt("fieldvalue", i));
                     }
-                    else if (AL.EqualsIgnoreCase(updateProperties.Un("fieldname", i), "Recurrence_Duration"))
+                    else if (AL.EqualsIgnoreCase(updateProperties.GetInputAt("fieldname", i), "Recurrence_Duration"))
                     {
-                        this.V(updateProperties.Un("fieldvalue", i));
+                        this.V(updateProperties.GetInputAt("fieldvalue", i));
                     }
                 }
             }

@@ -87,8 +87,8 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     }else{
       //get operation
       //if this is a folder search and no filter was specified, we could do a getfolder, however this only handles one folder
-      if(!AL.IsNullOrEmpty(context.nU("operationname"))){
-        operation=context.nU("operationName");
+      if(!AL.IsNullOrEmpty(context.GetInput("operationname"))){
+        operation=context.GetInput("operationName");
       }else{
         
         // These are plain substring tests on the filter XML. Only a filter with no And or Or, a
@@ -100,9 +100,9 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
         bool multiple_or=filter.Contains("<t:Or>");
         
         if(filter_item){//item search
-          operation=(!multiple_and && !multiple_or) || (rowIndex==0 && limit==1) || (!AL.IsNullOrEmpty(context.nU("ItemId")) && context.nU("ItemId").Contains(","))?getItemOperation:findItemOperation;
+          operation=(!multiple_and && !multiple_or) || (rowIndex==0 && limit==1) || (!AL.IsNullOrEmpty(context.GetInput("ItemId")) && context.GetInput("ItemId").Contains(","))?getItemOperation:findItemOperation;
         }else if(filter_folder){//folder search
-          operation=(!multiple_and && !multiple_or) || (rowIndex==0 && limit==1) || (!AL.IsNullOrEmpty(context.nU("FolderId")) && context.nU("FolderId").Contains(","))?getFolderOperation:findFolderOperation;
+          operation=(!multiple_and && !multiple_or) || (rowIndex==0 && limit==1) || (!AL.IsNullOrEmpty(context.GetInput("FolderId")) && context.GetInput("FolderId").Contains(","))?getFolderOperation:findFolderOperation;
         }
       }
     }
@@ -127,7 +127,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 		pageSize=0;
 		bool NextPageAlreadySpecified=false;
     
-		OperationItem referenceschema=context.qJ();
+		OperationItem referenceschema=context.NewItem();
 		referenceschema.SetAttribute("query:table", base.c); 
 		referenceschema.SetAttribute("connectionobject",y.GetConnectionProperty("connectionobject"));
 		
@@ -220,28 +220,28 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     if(!AL.IsNullOrEmpty(select)){
       r.SetAttribute("select",select);
     }
-    r.SetAttribute("url",context.nU("server"));
+    r.SetAttribute("url",context.GetInput("server"));
     r.SetAttribute("foldername", base.c.ToLower());
     
     
     //if a item id is already specified (i.e. select * FROM Appointments WHERE ItemID = 'xxx' execute only that operation and return the result
     //this occurs before applying the next page variable, because this only applies to item searches
     //another gotcha here is that we cannot specify page size and calendar view when doing a request, so we have to apply limits manually
-    if(!AL.IsNullOrEmpty(context.nU("ItemId")) && includeContent){ //do not apply for findfolders
+    if(!AL.IsNullOrEmpty(context.GetInput("ItemId")) && includeContent){ //do not apply for findfolders
       includeContent=false;
     }
     if(operation.Equals(getItemOperation) && !includeContent){
-      itemid=AL.IsNullOrEmpty(context.nU("ItemId"))?this.x(base.c,filter):context.nU("ItemId");
+      itemid=AL.IsNullOrEmpty(context.GetInput("ItemId"))?this.x(base.c,filter):context.GetInput("ItemId");
       if(AL.IsNullOrEmpty(itemid)){//the find gave no item: a GetItem takes at least one id, so there is nothing to read
         return;
       }
 		}
 		
     //give preference to the next page, which gets assigned to itemid@id and operattion for the next execute
-    if(!AL.IsNullOrEmpty(context.nU("rows@next"))){
+    if(!AL.IsNullOrEmpty(context.GetInput("rows@next"))){
       // rows@next has the form "total|rowIndex|includesLast[|page]". It is produced by u() or L()
       // on the previous pass and drives the resume here.
-      string[] next=AL.Split(context.nU("rows@next"),false,'|');
+      string[] next=AL.Split(context.GetInput("rows@next"),false,'|');
       nextpage=AL.ParseInt(next[0], -1);
       
       //do not allow the next page to exceed the limit specified
@@ -308,17 +308,17 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     //a specific item is specified - do the operation directly here
     if(operation.Equals(getItemOperation)){
 			r.SetAttribute("ItemId",itemid);
-      context.ci(new GetItemOperation(),r,this);
+      context.Run(new GetItemOperation(),r,this);
 		}else if(operation.Equals(findItemOperation)){
 
-			context.ci(new FindItemOperation(),r,this);
+			context.Run(new FindItemOperation(),r,this);
 			calendarview_support=true;
 		
 		}else if(operation.Equals(getFolderOperation)){
-         context.ci(new GetFolderOperation(),r,this);
+         context.Run(new GetFolderOperation(),r,this);
 		
     }else if(operation.Equals(findFolderOperation)){
-         context.ci(new FindFolderOperation(),r,this);
+         context.Run(new FindFolderOperation(),r,this);
 		
 		
 		//unknown operation mapping for the assigned value
@@ -409,13 +409,13 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
             if(response.x(name)>1){
               ObjectList values=response.u(name);
               foreach(var item in values){             
-                  context.Ul(AL.ColumnOutputName(column+"#"),item.ToString());
+                  context.SetOutput(AL.ColumnOutputName(column+"#"),item.ToString());
               }
             }else{
 	            //as we use a select * - return any with an ex_ prefix also (has been seen coming back where you get the category values back as well as the categories collection
 	            int recurringIndex=ExchangeProcedureBase.m(v,column);
 	            if (recurringIndex > -1) { value = ResolveRecurringValue(recurringIndex, response, "ews", value); } else { value = response.Q("ews:" + name); }            	
-							context.Ul(AL.ColumnOutputName(column),value);
+							context.SetOutput(AL.ColumnOutputName(column),value);
 						}
           }
         }
@@ -425,13 +425,13 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
         if(includeContent){
           // The page number is incremented here, so the next R() call starts at the following
           // 250-row block.
-          context.Ul("rows@next",totalItemsInView+"|"+rowIndex+"|"+includesLastItemInRange+"|"+(page+1));//ensure the operation is present, and the next item is to search another folder
+          context.SetOutput("rows@next",totalItemsInView+"|"+rowIndex+"|"+includesLastItemInRange+"|"+(page+1));//ensure the operation is present, and the next item is to search another folder
         }
 
         if(AL.EqualsIgnoreCase(base.c,"Calendar_ModifiedOccurrences")){
-          context.Ul("itemid",context.nU("ItemId"));//ensure the itemId is persisted
+          context.SetOutput("itemid",context.GetInput("ItemId"));//ensure the itemId is persisted
         }
-        context.qP();//publish current result
+        context.Publish();//publish current result
 				    
 				done=(limit>0 ? (rowIndex==limit) : false);
       }
@@ -472,7 +472,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 						string column=ResolveColumnName(name,key,response);
 						int recurringIndex=ExchangeProcedureBase.m(v,column);
 						if (recurringIndex > -1) { value = ResolveRecurringValue(recurringIndex, response, prefix, value); }
-						context.Ul(
+						context.SetOutput(
 							AL.ColumnOutputName(column),
 							value);
 					}
@@ -481,8 +481,8 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 			}
 			// The calendar view always restarts at offset 0 and reports its range as complete,
 			// while indexed paging carries the server offset forward.
-			if (useCalendarView) { context.Ul(("rows@next"), totalInView + "|0|true"); } else if (!done) { context.Ul(("rows@next"), totalInView + "|" + pagingOffset + "|" + includesLast); }
-	      	context.qP();
+			if (useCalendarView) { context.SetOutput(("rows@next"), totalInView + "|0|true"); } else if (!done) { context.SetOutput(("rows@next"), totalInView + "|" + pagingOffset + "|" + includesLast); }
+	      	context.Publish();
 	      	this.rowIndex++;
             done=(limit>0 ? (rowIndex==limit) : false);
 	      }
@@ -574,10 +574,10 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
   /// creates an operation to get all matching itemids and concatenates them to build a complex searchitemsidentifier
   /// </summary>
   private string FindItemIds(){
-    OperationItem request=context.qJ();
+    OperationItem request=context.NewItem();
     AL.CopyAttributes(r, request,false);//we must specify a selection list
     request.SetAttribute("select", "itemid");
-		OperationItem[] results=context.Ug(new FindItemOperation(),request);
+		OperationItem[] results=context.RunAndCollect(new FindItemOperation(),request);
     
     totalItemsInView=AL.ToInt(results[0].GetAttribute("totalitemsinview"));
     includesLastItemInRange=AL.ParseBool(results[0].GetAttribute("includeslastiteminrange"),true);

@@ -15,13 +15,13 @@ internal class ExchangeTestConnectionProcedure:ExchangeProcedureBase, IOperation
     string folder = "inbox";//we use the schema 'view' query to build the cache
   	int limit=1;
     string select="*";//get everything from the respose
-  	r.SetAttribute("url", connection.nU("server"));
+  	r.SetAttribute("url", connection.GetInput("server"));
   	r.SetAttribute("limit", limit+"");
     r.SetAttribute("foldername",folder); 
     r.SetAttribute("select",select); 
     
     e.Clear();
-    connection.ci(new FindItemOperation(),r,this);
+    connection.Run(new FindItemOperation(),r,this);
   }
   
   public string c(){

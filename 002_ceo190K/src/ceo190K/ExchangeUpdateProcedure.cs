@@ -11,19 +11,19 @@ internal class ExchangeUpdateProcedure:ExchangeProcedureBase, IOperation,IItemSi
   public void R(OperationContext connection){
     context=connection;
     B(context,true);
-		OperationItem referenceSchema=context.qJ();
+		OperationItem referenceSchema=context.NewItem();
 		referenceSchema.SetAttribute("query:table", base.c); 
 		referenceSchema.SetAttribute("connectionobject",y.GetConnectionProperty("connectionobject"));
 		
-    r.SetAttribute("url",context.nU("server"));
+    r.SetAttribute("url",context.GetInput("server"));
     r.SetAttribute("foldername", base.c.ToLower());
-    r.SetAttribute("itemid",context.nU("ItemId"));
+    r.SetAttribute("itemid",context.GetInput("ItemId"));
     
     string changeKey=U.j();//chanageKey
     if(AL.IsNullOrEmpty(changeKey)){
       // If no change key is supplied, one is looked up by ItemId, because the update request needs
       // it.
-      changeKey=this.j(base.c,context.nU("ItemId"));
+      changeKey=this.j(base.c,context.GetInput("ItemId"));
     }
     r.SetAttribute("itemchangekey",changeKey);
     
@@ -57,7 +57,7 @@ internal class ExchangeUpdateProcedure:ExchangeProcedureBase, IOperation,IItemSi
     }
     
     e.Clear();
-    context.ci(new UpdateItemOperation(),r,this);
+    context.Run(new UpdateItemOperation(),r,this);
   }
   
   public string c(){
@@ -73,13 +73,13 @@ internal class ExchangeUpdateProcedure:ExchangeProcedureBase, IOperation,IItemSi
   }
 
   public void Ut(OperationItem result){
-    if (!AL.IsNullOrEmpty(result.GetAttribute("ResponseCode"))) context.Ul(("ResponseCode"), result.GetAttribute("ResponseCode"));
-    if (!AL.IsNullOrEmpty(result.GetAttribute("MessageText"))) context.Ul(("MessageText"), result.GetAttribute("MessageText"));
-    if (!AL.IsNullOrEmpty(result.GetAttribute("ItemId"))) context.Ul(("ItemId"), result.GetAttribute("ItemId"));
-    if (!AL.IsNullOrEmpty(result.GetAttribute("ChangeKey"))) context.Ul(("ChangeKey"), result.GetAttribute("ChangeKey"));
+    if (!AL.IsNullOrEmpty(result.GetAttribute("ResponseCode"))) context.SetOutput(("ResponseCode"), result.GetAttribute("ResponseCode"));
+    if (!AL.IsNullOrEmpty(result.GetAttribute("MessageText"))) context.SetOutput(("MessageText"), result.GetAttribute("MessageText"));
+    if (!AL.IsNullOrEmpty(result.GetAttribute("ItemId"))) context.SetOutput(("ItemId"), result.GetAttribute("ItemId"));
+    if (!AL.IsNullOrEmpty(result.GetAttribute("ChangeKey"))) context.SetOutput(("ChangeKey"), result.GetAttribute("ChangeKey"));
       // A successful call always reports one affected row, whatever the response codes say.
-      context.Ul(("@affectedrows"), ("1"));
-    context.qP();
+      context.SetOutput(("@affectedrows"), ("1"));
+    context.Publish();
   }
 }
 }

@@ -14,27 +14,27 @@ namespace ceo190K {
             // passed so that C picks the default parent.
             string traversal = K();
             string baseShape = "IdOnly";
-            string parentFolderName = O.nU("parentfoldername");
-            string parentFolderId = O.nU("parentfolderid");
+            string parentFolderName = O.GetInput("parentfoldername");
+            string parentFolderId = O.GetInput("parentfolderid");
             string parentFolderIds = "";
             if (!AL.IsNullOrEmpty(parentFolderId)) {
-                parentFolderIds = this.C(parentFolderId, false, O.nU("platform"));
+                parentFolderIds = this.C(parentFolderId, false, O.GetInput("platform"));
             } else if (!AL.IsNullOrEmpty(parentFolderName)) {
                 // The folder name is lowercased here, so the distinguished folder name is passed
                 // in lower case.
-                parentFolderIds = this.C(parentFolderName.ToLower(), true, O.nU("platform"));
+                parentFolderIds = this.C(parentFolderName.ToLower(), true, O.GetInput("platform"));
             } else {
-                parentFolderIds = this.C("*", true, O.nU("platform"));
+                parentFolderIds = this.C("*", true, O.GetInput("platform"));
             }
-            string platform = O.nU("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : O.nU("platform");
-            string filter = O.nU("filter");
+            string platform = O.GetInput("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : O.GetInput("platform");
+            string filter = O.GetInput("filter");
             string restriction = "";
-            string sortOrder = AL.DefaultIfEmpty(O.nU("sortorder"), "");
-            string impersonationHeader = this.Y(O.nU("ImpersonationUser"), O.nU("ImpersonationType"));
+            string sortOrder = AL.DefaultIfEmpty(O.GetInput("sortorder"), "");
+            string impersonationHeader = this.Y(O.GetInput("ImpersonationUser"), O.GetInput("ImpersonationType"));
             // A page size of -1 or 0 leaves out MaxEntriesReturned, which means no limit.
             // "nextpage" is the numeric offset of the next page, starting at 0.
-            int pageSize = AL.ParseInt(O.nU("pagesize"), -1);
-            int offset = AL.ParseInt(O.nU("nextpage"), 0);
+            int pageSize = AL.ParseInt(O.GetInput("pagesize"), -1);
+            int offset = AL.ParseInt(O.GetInput("nextpage"), 0);
             string additionalProperties = Q(O);
             // The additional properties are wrapped only when some exist, so an empty FolderShape
             // keeps just its BaseShape.
@@ -83,18 +83,18 @@ namespace ceo190K {
                     parser.I();
                     // Each folder type in b is parsed in its own pass with a new parser and new
                     // mappings, because each type has its own element name in the response.
-                    int fieldCount = O.ni("fieldname");
+                    int fieldCount = O.CountInput("fieldname");
                     foreach (string folderType in b) {
                         parser = new XmlItemReader(O);
                         mappings = new OrderedNameMap();
                         OrderedNameMap aggregateMappings = new OrderedNameMap();
                         string folderPath = RootFolderPath + "/Folders/" + folderType;
                         for (int index = 0; index < fieldCount; index++) {
-                            string fieldName = O.Un("fieldname", index);
+                            string fieldName = O.GetInputAt("fieldname", index);
                             // Field paths are written against "/Folder/" and rebased onto each
                             // type. For example "/Folders/Folder/DisplayName" becomes
                             // "/Folders/CalendarFolder/DisplayName" in the CalendarFolder pass.
-                            string fieldXPath = O.Un("fieldotherxpath", index).Replace("{key}", "").Replace("/Folder/", "/" + folderType + "/");
+                            string fieldXPath = O.GetInputAt("fieldotherxpath", index).Replace("{key}", "").Replace("/Folder/", "/" + folderType + "/");
                             // Fields whose names contain "_Aggregate" have that suffix removed
                             // from their path and are registered as aggregate mappings. They still
                             // keep the suffix in their column name.

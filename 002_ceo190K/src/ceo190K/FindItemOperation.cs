@@ -37,42 +37,42 @@ namespace ceo190K  {
 			
 			// Check for any options sent in the query
 			traversal = K();
-			folderName = O.nU("foldername");
-			parentFolderId = O.nU("parentfolderid");
+			folderName = O.GetInput("foldername");
+			parentFolderId = O.GetInput("parentfolderid");
 			folderIds = "";
 			// The value "Exchange_Online" is sent as version Exchange2013_SP1; any other platform
 			// value goes into RequestServerVersion unchanged.
-			serverVersion = O.nU("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : O.nU("platform");
-			filter = O.nU("filter");
-			sortOrder = O.nU("sortorder");
+			serverVersion = O.GetInput("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : O.GetInput("platform");
+			filter = O.GetInput("filter");
+			sortOrder = O.GetInput("sortorder");
 			additionalProperties = "";
 			restriction = "";
-			sortOrderXml = AL.DefaultIfEmpty(O.nU("sortorder"), "");
+			sortOrderXml = AL.DefaultIfEmpty(O.GetInput("sortorder"), "");
 			pagingView = "";
 			
 			// ParentFolderId is more specific than FolderName, so we should prefer ParentFolderId if specified
 			if (!AL.IsNullOrEmpty(parentFolderId)) {
 				// The false flag marks the value as a folder ID; the two later calls pass true
 				// because they give a name.
-				folderIds = this.C(parentFolderId, false, O.nU("platform"));
+				folderIds = this.C(parentFolderId, false, O.GetInput("platform"));
 			}
 			// If ParentFolderId was not specified, we will try to use FolderName
 			else if (!AL.IsNullOrEmpty(folderName)) {
-				folderIds = this.C(folderName, true, O.nU("platform"));
+				folderIds = this.C(folderName, true, O.GetInput("platform"));
 			}
 			// If ParentFolderId is not specified and FolderName is not specified we will search all
 			else {
-				folderIds = this.C("*", true, O.nU("platform"));
+				folderIds = this.C("*", true, O.GetInput("platform"));
 			}
 
-			impersonation = this.Y(O.nU("ImpersonationUser"), O.nU("ImpersonationType"));
+			impersonation = this.Y(O.GetInput("ImpersonationUser"), O.GetInput("ImpersonationType"));
 			// A missing page size or limit becomes -1, which the view builders treat as no
 			// MaxEntriesReturned attribute.
-			pageSize = AL.ParseInt(O.nU("pagesize"), -1);
-			limit = AL.ParseInt(O.nU("limit"), -1);
+			pageSize = AL.ParseInt(O.GetInput("pagesize"), -1);
+			limit = AL.ParseInt(O.GetInput("limit"), -1);
 			// The page offset starts at 0 when nextpage is not given, so the first request reads
 			// from the beginning.
-			nextPage = AL.ParseInt(O.nU("nextpage"), 0);
+			nextPage = AL.ParseInt(O.GetInput("nextpage"), 0);
 			additionalProperties = Q(O);
 			if (!AL.IsNullOrEmpty(additionalProperties)) {
 				// The block stays empty when no extra fields are requested, so the {3} slot of the
@@ -84,8 +84,8 @@ namespace ceo190K  {
 			}
 			// A calendar view is used only for the folder named "calendar" with UseCalendarView
 			// set; otherwise the search uses indexed paging.
-			if (folderName.ToLower().Equals("calendar") && AL.ParseBool(O.nU("UseCalendarView"), false)) {
-				pagingView = BuildCalendarView(limit, O.nU("CalendarStartValue"), O.nU("CalendarEndValue"));
+			if (folderName.ToLower().Equals("calendar") && AL.ParseBool(O.GetInput("UseCalendarView"), false)) {
+				pagingView = BuildCalendarView(limit, O.GetInput("CalendarStartValue"), O.GetInput("CalendarEndValue"));
 
 				// Calendar Items do not allow Restriction
 				restriction = "";

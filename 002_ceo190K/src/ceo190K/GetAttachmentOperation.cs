@@ -20,12 +20,12 @@ namespace ceo190K  {
 			string[] ids;
 			string idXml = "";
 			string attachmentIdsXml;
-			bool includeMimeContent = AL.ParseBool(O.nU("IncludeMimeContent"), false);
-			string bodyType = O.nU("BodyType");
+			bool includeMimeContent = AL.ParseBool(O.GetInput("IncludeMimeContent"), false);
+			string bodyType = O.GetInput("BodyType");
 			string attachmentShape = "";
-			string attachmentFolder = O.nU("AttachmentFolder");
+			string attachmentFolder = O.GetInput("AttachmentFolder");
 			// Overwrite is true unless set otherwise, so existing files are replaced by default.
-			bool overwrite = AL.ParseBool(O.nU("Overwrite"), true);
+			bool overwrite = AL.ParseBool(O.GetInput("Overwrite"), true);
 			HttpExchange request;
 			string response, contentType;
 
@@ -36,9 +36,9 @@ namespace ceo190K  {
 			}
 			
 			// Check for any options sent in the query
-			serverVersion = O.nU("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : O.nU("platform");
-			impersonation = this.Y(O.nU("ImpersonationUser"), O.nU("ImpersonationType"));
-			attachmentIds = O.nU("AttachmentIDs");
+			serverVersion = O.GetInput("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : O.GetInput("platform");
+			impersonation = this.Y(O.GetInput("ImpersonationUser"), O.GetInput("ImpersonationType"));
+			attachmentIds = O.GetInput("AttachmentIDs");
 			// Commas are used as the separator whenever one is present; otherwise the list is
 			// split on semicolons.
 			separator = attachmentIds.Contains(",") ? "," : ";";

@@ -19,9 +19,9 @@ namespace ceo190K  {
 
 			// Declare our variables
 			string traversal, baseShape = "IdOnly";
-			string folderId = O.nU("folderid");
-			string serverVersion = O.nU("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : O.nU("platform");
-			string impersonation = this.Y(O.nU("ImpersonationUser"), O.nU("ImpersonationType"));
+			string folderId = O.GetInput("folderid");
+			string serverVersion = O.GetInput("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : O.GetInput("platform");
+			string impersonation = this.Y(O.GetInput("ImpersonationUser"), O.GetInput("ImpersonationType"));
 			string additionalProperties = Q(input);
 			HttpExchange request;
 			string contentType, response;
@@ -78,11 +78,11 @@ namespace ceo190K  {
 					// carry over to the next pass.
 					mappings = new OrderedNameMap();
 					OrderedNameMap aggregateMappings = new OrderedNameMap();
-					for (int index = 0; index < O.ni("fieldname"); index++) {
-						string fieldName = O.Un("fieldname", index);
+					for (int index = 0; index < O.CountInput("fieldname"); index++) {
+						string fieldName = O.GetInputAt("fieldname", index);
 						// The {key} placeholder is removed because folder fields here are not
 						// indexed.
-						string xpath = O.Un("fieldotherxpath", index).Replace("{key}", "").Replace("/Folder/", "/" + folderType + "/");
+						string xpath = O.GetInputAt("fieldotherxpath", index).Replace("{key}", "").Replace("/Folder/", "/" + folderType + "/");
 						// Check to see if this is an additional Calculated column (used to accumulate data for another query, _Aggregate)
 						if (fieldName.IndexOf("_Aggregate") > -1) {
 							xpath = xpath.Replace("_Aggregate", "");

@@ -36,29 +36,29 @@ namespace ceo190K
             m.xT("UsePlatformHTTPClient=true");
          }
 
-         string foldername = O.nU("foldername");
+         string foldername = O.GetInput("foldername");
          string myitemshape = "IdOnly";
          // An empty includemimecontent input falls back to "true", so MIME content is requested
          // unless the caller asks otherwise.
-         includeMimeContent = (!AL.IsNullOrEmpty(O.nU("includemimecontent")))
-                     ? O.nU("includemimecontent")
+         includeMimeContent = (!AL.IsNullOrEmpty(O.GetInput("includemimecontent")))
+                     ? O.GetInput("includemimecontent")
                      : "true";
-         bodyType = AL.DefaultIfEmpty(O.nU("bodytype"), "Best");
+         bodyType = AL.DefaultIfEmpty(O.GetInput("bodytype"), "Best");
          isFilterHtmlContent = "true";
          is2010 = "true";
          // Exchange_Online is not sent as a version string of its own; it is mapped to
          // Exchange2013_SP1 for the RequestServerVersion header.
-         string platform = ((O.nU("platform").Equals("Exchange_Online")) ? "Exchange2013_SP1" : O.nU("platform"));
-         impersonationTag = this.Y(O.nU("ImpersonationUser"), O.nU("ImpersonationType"));
+         string platform = ((O.GetInput("platform").Equals("Exchange_Online")) ? "Exchange2013_SP1" : O.GetInput("platform"));
+         impersonationTag = this.Y(O.GetInput("ImpersonationUser"), O.GetInput("ImpersonationType"));
 
-         string Id = O.nU("itemid");
+         string Id = O.GetInput("itemid");
 
          // The item id input may be a list such as "('a','b')"; getIds turns it into one ItemId
          // element per entry.
          ItemId = getIds(Id);
 
          //check if table is calendar_optionalattendees OR calendar_requiredattendees
-         notCalendarErrorr = AL.EqualsIgnoreCase(O.nU("tablename"), "calendar_optionalattendees") || AL.EqualsIgnoreCase(O.nU("tablename"), "calendar_requiredattendees");
+         notCalendarErrorr = AL.EqualsIgnoreCase(O.GetInput("tablename"), "calendar_optionalattendees") || AL.EqualsIgnoreCase(O.GetInput("tablename"), "calendar_requiredattendees");
          // For ordinary tables the extra properties come from Q and are wrapped in an
          // AdditionalProperties element only when Q returns something, so an empty result leaves
          // the shape without that element.
@@ -79,7 +79,7 @@ namespace ceo190K
          {
             // Any table name containing "iona" is taken as the optional attendees table; every
             // other attendee table is treated as required attendees.
-            string tableName = ((O.nU("tablename").Contains("iona")) ? "OptionalAttendees" : "RequiredAttendees");
+            string tableName = ((O.GetInput("tablename").Contains("iona")) ? "OptionalAttendees" : "RequiredAttendees");
 
             AdditionalProperties = @"        <t:AdditionalProperties>
           <t:FieldURI FieldURI=""item:ItemId"" />
@@ -166,11 +166,11 @@ namespace ceo190K
 
             // For the attendee lookup the raw response is handed back to the caller in the
             // "response" attribute, and no rows are parsed here.
-            if (AL.ParseBool(O.nU("isAttendeesTable"), false))
+            if (AL.ParseBool(O.GetInput("isAttendeesTable"), false))
             {
-               O.Ul("response", fullResponse);
+               O.SetOutput("response", fullResponse);
 
-               O.qP();
+               O.Publish();
 
                return;
 
@@ -192,7 +192,7 @@ namespace ceo190K
                throw new OperationException("ExchangeError [" + responseCodeErrorCnodes.Get(0).GetAttribute("ResponseCode") + "]", responseCodeErrorCnodes.Get(0).GetAttribute("MessageText"));
 
             }
-            int fieldnameCount = O.ni("fieldname");
+            int fieldnameCount = O.CountInput("fieldname");
             // A fresh map and writer are made here so the error-path mappings above do not leak
             // into the row output.
             fieldXPathsByXPath = new OrderedNameMap();
@@ -207,8 +207,8 @@ namespace ceo190K
 
             for (int f_count = 0; f_count < fieldnameCount; f_count = f_count + 1)
             {
-                string fieldName = O.Un("fieldname", f_count);
-                string fieldKey = O.Un("fieldindex", f_count);
+                string fieldName = O.GetInputAt("fieldname", f_count);
+                string fieldKey = O.GetInputAt("fieldindex", f_count);
                 string fieldOtherXPath = "";
 
                 // Field names whose last character passes AL.IsDigits are emitted only when the response
@@ -218,7 +218,7 @@ namespace ceo190K
                 {
                   if (fullResponse.Contains("Entry Key=\"" + fieldName + "\""))
                   {
-                     fieldOtherXPath = AL.Split(O.Un("fieldotherxpath", f_count), "[")[0] + "[" + charCount + "]";
+                     fieldOtherXPath = AL.Split(O.GetInputAt("fieldotherxpath", f_count), "[")[0] + "[" + charCount + "]";
                      charCount++;
                   }
                   else
@@ -228,9 +228,9 @@ namespace ceo190K
                 }
                 else
                 {
-                  if (!(O.Un("fieldotherxpath", f_count).Contains("{key}")))
+                  if (!(O.GetInputAt("fieldotherxpath", f_count).Contains("{key}")))
                   {
-                     fieldOtherXPath = O.Un("fieldotherxpath", f_count).Replace("{key}", (""));
+                     fieldOtherXPath = O.GetInputAt("fieldotherxpath", f_count).Replace("{key}", (""));
                   }
                   else
                   {
@@ -257,7 +257,7 @@ namespace ceo190K
                         continue;
                      }
                      fieldOtherXPath =
-                        O.Un("fieldotherxpath", f_count).Replace("{key}", ("[" + u + "]"));
+                        O.GetInputAt("fieldotherxpath", f_count).Replace("{key}", ("[" + u + "]"));
                   }
                }
 
@@ -295,9 +295,9 @@ namespace ceo190K
             writer.I(true);
 
 
-            if ( !AL.IsNullOrEmpty(O.nU("subrepeatelement")))
+            if ( !AL.IsNullOrEmpty(O.GetInput("subrepeatelement")))
             {
-               writer.f("/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage" + O.nU("subrepeatelement"));
+               writer.f("/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage" + O.GetInput("subrepeatelement"));
             }
 
             writer.P(

@@ -29,10 +29,10 @@ namespace ceo190K
                 m.xT("UsePlatformHTTPClient=true");
             }
 
-            string user = O.nU("OofUser");
+            string user = O.GetInput("OofUser");
             // The impersonation element is always wrapped in a SOAP header, so the envelope
             // carries a header even when no impersonation is set.
-            string impersonationTag = "  <soap:Header>\r\n" + this.Y(O.nU("ImpersonationUser"), O.nU("ImpersonationType")) + "  </soap:Header>\r\n";
+            string impersonationTag = "  <soap:Header>\r\n" + this.Y(O.GetInput("ImpersonationUser"), O.GetInput("ImpersonationType")) + "  </soap:Header>\r\n";
 
             HttpExchange var_IN = new HttpExchange(m);
 

@@ -23,7 +23,7 @@ internal class GraphJsonProcedure:ODataRequestBuilder,IOperation{
   public virtual void o(OperationContext context){
     L(context);
     GraphHelpers.I(w);
-    ResolveRoute((ExchangeDataConnection)context.nn("connection"));
+    ResolveRoute((ExchangeDataConnection)context.GetObject("connection"));
 
     //all commands here are the same operation
     f="POST";
@@ -61,8 +61,8 @@ internal class GraphJsonProcedure:ODataRequestBuilder,IOperation{
   }
   
   public virtual void gJ(){
-    dcy.Ul("Success","true");
-    dcy.qP();
+    dcy.SetOutput("Success","true");
+    dcy.Publish();
   }
 
 	/// <summary>

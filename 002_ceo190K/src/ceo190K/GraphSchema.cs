@@ -8,35 +8,35 @@ namespace ceo190K {
     public void R(OperationContext output) {
       dda = false;
 
-      i(output, "EventInstances", GraphHelpers.V((ExchangeDataConnection)output.nn("connection")) + "me/events/{id}/instances", "EntitySet", "event", null, "events/{eventId}/instances");
+      i(output, "EventInstances", GraphHelpers.V((ExchangeDataConnection)output.GetObject("connection")) + "me/events/{id}/instances", "EntitySet", "event", null, "events/{eventId}/instances");
 
-      i(output, "MessageAttachments", GraphHelpers.V((ExchangeDataConnection)output.nn("connection")) + "me/mail/attachments", "EntitySet", "attachment", null, "messages/{messageId}/attachments");
-      i(output, "EventAttachments", GraphHelpers.V((ExchangeDataConnection)output.nn("connection")) + "me/events/attachments", "EntitySet", "attachment", null, "events/{eventId}/attachments");
+      i(output, "MessageAttachments", GraphHelpers.V((ExchangeDataConnection)output.GetObject("connection")) + "me/mail/attachments", "EntitySet", "attachment", null, "messages/{messageId}/attachments");
+      i(output, "EventAttachments", GraphHelpers.V((ExchangeDataConnection)output.GetObject("connection")) + "me/events/attachments", "EntitySet", "attachment", null, "events/{eventId}/attachments");
     }
 
     public static void i(OperationContext output, string tableName, string href, string kind, string entity, string supportsOffset, string expansionUrl) {
-      output.Ul("TableName", tableName);
-      output.Ul("other:TableRealName", tableName);
-      output.Ul("Description", tableName + " view for Outlook data provider.");
+      output.SetOutput("TableName", tableName);
+      output.SetOutput("other:TableRealName", tableName);
+      output.SetOutput("Description", tableName + " view for Outlook data provider.");
 
-      output.Ul("other:TableHref", href);
-      output.Ul("other:TableKind", kind);
+      output.SetOutput("other:TableHref", href);
+      output.SetOutput("other:TableKind", kind);
 
       if (AL.IsNullOrEmpty(supportsOffset) == false) {
-        output.Ul("other:SupportsOffset", supportsOffset);
+        output.SetOutput("other:SupportsOffset", supportsOffset);
       }
 
       if (AL.IsNullOrEmpty(expansionUrl) == false) {
-        output.Ul("other:ExpansionUrl", expansionUrl);
+        output.SetOutput("other:ExpansionUrl", expansionUrl);
       }
 
       if (StringHelpers.EqualsIgnoreCase(tableName, "EventInstances")) {
-        output.Ul("other:requiredReferenceId", "true");
+        output.SetOutput("other:requiredReferenceId", "true");
       }
 
-      output.Ul("entity", entity);
+      output.SetOutput("entity", entity);
 
-      output.qP();
+      output.Publish();
     }
 
     public string c() {
@@ -108,8 +108,8 @@ namespace ceo190K {
 
     private ExchangeDataConnection graph;
     public void u(OperationContext input) {
-      ExchangeDataConnection connection = graph = (ExchangeDataConnection)input.nn("connection");
-      djv = (EvdeFen.Sql.SqlParser)input.nn("query");
+      ExchangeDataConnection connection = graph = (ExchangeDataConnection)input.GetObject("connection");
+      djv = (EvdeFen.Sql.SqlParser)input.GetObject("query");
 
       dju = djv.GetStatement().GetTableName();
       i = QueryHelpers.FindTable(connection, connection.GetCatalogName(), connection.GetSchemaName(), dju, true, false);
@@ -120,7 +120,7 @@ namespace ceo190K {
       djw = GraphHelpers.E(connection, dju);
       if (djv.GetStatementType() == EvdeFen.Sql.StatementType.UPDATE
           || djv.GetStatementType() == EvdeFen.Sql.StatementType.DELETE) {
-        recordId = input.nU("id");
+        recordId = input.GetInput("id");
       }
     }
     public string V(string tableName) {
@@ -297,10 +297,10 @@ namespace ceo190K {
     private string recordId = null;
 
     private void LoadUserAndGroup(OperationContext input) {
-      ExchangeDataConnection connection = (ExchangeDataConnection)input.nn("connection");
+      ExchangeDataConnection connection = (ExchangeDataConnection)input.GetObject("connection");
       noCurrentUser = GraphSignIn.r(connection);
 
-      if (noCurrentUser && C.H("userId") && AL.IsNullOrEmpty(input.nU("userid")) && AL.IsNullOrEmpty(connection.GetConnectionProperty("UserId"))) {
+      if (noCurrentUser && C.H("userId") && AL.IsNullOrEmpty(input.GetInput("userid")) && AL.IsNullOrEmpty(connection.GetConnectionProperty("UserId"))) {
         throw GraphResources.K("500", "Required Input or Connection Property: [{0}] is missing, or not supported by this query.", "UserId");
       }
 
@@ -308,8 +308,8 @@ namespace ceo190K {
         userId = QueryHelpers.ColumnValue(djv.GetSelect().GetCriteria(), "UserId");
         groupId = QueryHelpers.ColumnValue(djv.GetSelect().GetCriteria(), "GroupId");
       } else {
-        userId = input.nU("userId");
-        groupId = input.nU("groupId");
+        userId = input.GetInput("userId");
+        groupId = input.GetInput("groupId");
       }
 
       if (AL.IsNullOrEmpty(userId) && AL.IsNullOrEmpty(groupId)) {

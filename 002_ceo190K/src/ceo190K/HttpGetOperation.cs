@@ -25,17 +25,17 @@ namespace ceo190K {
 
 			this.u = context;
 			HttpRequestSettings request = HttpOperationHelpers.r(context);
-			string version = context.nU("version");
+			string version = context.GetInput("version");
 			check = AL.IsNullOrEmpty(version) || !version.Equals("1.0") && !version.Equals("2.0");
 			if (!check) {
 				OAuthRequestSettings oauth = OAuthRequestSettings.js(context);
 				request.A("Authorization", OAuthSigner.V(oauth, "GET", request.sz()));
 			}
 
-			string localFile = context.nU("localfile");
+			string localFile = context.GetInput("localfile");
 			check = AL.IsNullOrEmpty(localFile);
 			if (!check) {
-				request.xd(context.nF(localFile));
+				request.xd(context.FullPath(localFile));
 			}
 
 			HttpExchange client = new HttpExchange(request);
@@ -44,18 +44,18 @@ namespace ceo190K {
 			cookies = client.k();
 			headers = client.F();
 			string content = reader.T();
-			context.Ul("statuscode", client.x());
-			context.Ul("rss:guid", HttpOperationHelpers.x(content));
+			context.SetOutput("statuscode", client.x());
+			context.SetOutput("rss:guid", HttpOperationHelpers.x(content));
 			check = client.S().Equals("") || client.L().Equals("");
 			if (!check) {
-				context.Ul("ssl:issuer", client.S());
-				context.Ul("ssl:subject", client.L());
+				context.SetOutput("ssl:issuer", client.S());
+				context.SetOutput("ssl:subject", client.L());
 			}
 
 			HttpOperationHelpers.u(context, cookies);
 			HttpOperationHelpers.x(context, headers);
-			context.Ul("content", content);
-			context.Uw("Get " + context.nU("url"), content);
+			context.SetOutput("content", content);
+			context.LogTransfer("Get " + context.GetInput("url"), content);
 		}
 		private OrderedNameMap cookies = new OrderedNameMap();
 		private OrderedNameMap headers = new OrderedNameMap();

@@ -42,18 +42,18 @@ namespace ceo190K {
 					ObjectList values = (ObjectList)cookies.Get(name);
 					for (int index = 0; index < values.Size(); index++) {
 						string value = (string)values.Get(index);
-						context.Ul("cookie:" + K(name) + "#", value);
+						context.SetOutput("cookie:" + K(name) + "#", value);
 						allCookies = allCookies + name + "=" + value + ";";
 					}
 				}
 				else {
 					string value = (string)cookies.Get(name);
-					context.Ul("cookie:" + K(name), value);
+					context.SetOutput("cookie:" + K(name), value);
 					allCookies = allCookies + name + "=" + value + ";";
 				}
 			}
 
-			context.Ul("allcookies", allCookies);
+			context.SetOutput("allcookies", allCookies);
 		}
 		public static void x(OperationContext context, OrderedNameMap headers) {
 			KeyCursor names = headers.GetKeyCursor();
@@ -65,12 +65,12 @@ namespace ceo190K {
 					ObjectList values = (ObjectList)headers.Get(name);
 					for (int index = 0; index < values.Size(); index++) {
 						string value = (string)values.Get(index);
-						context.Ul("header:" + K(name) + "#", value);
+						context.SetOutput("header:" + K(name) + "#", value);
 					}
 				}
 				else {
 					string value = (string)headers.Get(name);
-					context.Ul("header:" + K(name), value);
+					context.SetOutput("header:" + K(name), value);
 				}
 			}
 		}
@@ -78,12 +78,12 @@ namespace ceo190K {
 			return AL.ToBase64(AL.Md5(Encoding.ASCII.GetBytes(content)));
 		}
 		public static HttpRequestSettings r(OperationContext context) {
-			OperationItem settings = context.qa();
+			OperationItem settings = context.Input();
 			bool pooled = settings.CountIndexed("connectionpoolkey") > 0;
 			if (!pooled) {
-				settings = context.qJ();
+				settings = context.NewItem();
 				settings.SetAttribute("connectionpoolkey", "HttpOps");
-				settings.CopyFrom(context.qa());
+				settings.CopyFrom(context.Input());
 			}
 
 			return new HttpRequestSettings(settings);

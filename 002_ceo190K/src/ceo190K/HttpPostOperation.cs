@@ -18,7 +18,7 @@ namespace ceo190K {
 			this.A(context);
 		}
 		protected override void ct(OperationContext context) {
-			string method = context.nU("method");
+			string method = context.GetInput("method");
 			bool check = !AL.EqualsIgnoreCase(method, "POST") || !AL.IsMacOS();
 			if (!check) {
 				AL.UsePlatformHttpClient(context, null);
@@ -27,35 +27,35 @@ namespace ceo190K {
 			this.u = context;
 			HttpRequestSettings request = HttpOperationHelpers.r(context);
 			HttpExchange client = new HttpExchange(request);
-			string postData = context.nU("postdata");
+			string postData = context.GetInput("postdata");
 			check = !AL.IsNullOrEmpty(postData);
 			if (!check) {
-				postData = context.nU("putdata");
+				postData = context.GetInput("putdata");
 			}
 
-			string contentType = context.nU("contenttype");
-			string version = context.nU("version");
+			string contentType = context.GetInput("contenttype");
+			string version = context.GetInput("version");
 			TextBuilder body = new TextBuilder();
 			check = !AL.IsNullOrEmpty(postData);
 			if (!check) {
-				check = context.ni("paramname") <= 0;
+				check = context.CountInput("paramname") <= 0;
 				if (!check) {
-					int nameCount = context.ni("paramname");
-					int valueCount = context.ni("paramvalue");
+					int nameCount = context.CountInput("paramname");
+					int valueCount = context.CountInput("paramvalue");
 					check = nameCount == valueCount;
 					if (!check) {
 						throw new WrappedOperationException("Mismatch between the paramname and paramvalue parameters.");
 					}
 
-					bool formData = AL.EqualsIgnoreCase(context.nU("formencoding"), "FORMDATA");
+					bool formData = AL.EqualsIgnoreCase(context.GetInput("formencoding"), "FORMDATA");
 					check = !formData;
 					if (!check) {
 						request.xe("MULTIPARTFORMDATA");
 					}
 
 					for (int index = 0; index < nameCount; index++) {
-						string name = context.Un("paramname", index);
-						string value = context.Un("paramvalue", index);
+						string name = context.GetInputAt("paramname", index);
+						string value = context.GetInputAt("paramvalue", index);
 						check = !formData;
 						if (!check) {
 							check = !value.StartsWith("file:///");
@@ -152,20 +152,20 @@ namespace ceo190K {
 
 			request.xi(contentType);
 			string content = new HttpRequestRunner().H(client, method);
-			context.Ul("statuscode", client.x());
-			context.Ul("rss:guid", HttpOperationHelpers.x(content));
+			context.SetOutput("statuscode", client.x());
+			context.SetOutput("rss:guid", HttpOperationHelpers.x(content));
 			check = client.S().Equals("") || client.L().Equals("");
 			if (!check) {
-				context.Ul("ssl:issuer", client.S());
-				context.Ul("ssl:subject", client.L());
+				context.SetOutput("ssl:issuer", client.S());
+				context.SetOutput("ssl:subject", client.L());
 			}
 
 			OrderedNameMap cookies = client.k();
 			OrderedNameMap headers = client.F();
 			HttpOperationHelpers.u(context, cookies);
 			HttpOperationHelpers.x(context, headers);
-			context.Ul("content", content);
-			context.Uw(method + " to " + context.nU("url"), content);
+			context.SetOutput("content", content);
+			context.LogTransfer(method + " to " + context.GetInput("url"), content);
 		}
 		private static string GuessContentType(string path) {
 			string extension = AL.ToLower(AL.DefaultIfEmpty(AL.FileExtension(path), ""));

@@ -37,13 +37,13 @@ namespace ceo190K
             AL.UsePlatformHttpClient(mirorelBox, null);
             m.xT("UsePlatformHTTPClient=true");
          }
-         string platform = (O.nU("platform").Equals("Exchange_Online")) ? "Exchange2013_SP1" : O.nU("platform");
-         string folderName = AL.DefaultIfEmpty(O.nU("folderdisplayname"), null);
+         string platform = (O.GetInput("platform").Equals("Exchange_Online")) ? "Exchange2013_SP1" : O.GetInput("platform");
+         string folderName = AL.DefaultIfEmpty(O.GetInput("folderdisplayname"), null);
          // folderdisplayname is lowered here without a null check, so the input has to be present.
          string folderNameLower = folderName.ToLower();
          bool folderDistinguished = DistinguishedFolders.Split(',').Contains(folderNameLower);
-         string itemID = O.nU("itemid");
-         string changeKey = O.nU("itemchangekey");
+         string itemID = O.GetInput("itemid");
+         string changeKey = O.GetInput("itemchangekey");
 
          HttpExchange var_IN = new HttpExchange(m);
          if (folderDistinguished)
@@ -151,7 +151,7 @@ namespace ceo190K
 
          // The box is finished only after a successful move; an error leaves through the catch
          // block before this point.
-         O.qP();
+         O.Publish();
       }
 
       /// <summary>
@@ -162,8 +162,8 @@ namespace ceo190K
       {
          string FolderID = "";
 
-            OperationItem a = mirorelBox.qJ();
-            AL.CopyAttributes(mirorelBox.qa(), a, false);
+            OperationItem a = mirorelBox.NewItem();
+            AL.CopyAttributes(mirorelBox.Input(), a, false);
                a.SetAttribute("foldername", a.GetAttribute("folderdisplayname"));
          a.SetAttribute("select", "DisplayName,FolderId");
          a.SetAttribute("fieldname#", "DisplayName");
@@ -179,7 +179,7 @@ namespace ceo190K
             // or markup in the name stay part of the value.
             a.SetAttribute("filter", "<t:IsEqualTo><t:FieldURI FieldURI=\"folder:DisplayName\" /><t:FieldURIOrConstant><t:Constant Value=\"" + System.Security.SecurityElement.Escape(a.GetAttribute("folderdisplayname")) + "\" /></t:FieldURIOrConstant></t:IsEqualTo>");
 
-            OperationItem[] processXRes = mirorelBox.Ug(new FindFolderOperation(), a);
+            OperationItem[] processXRes = mirorelBox.RunAndCollect(new FindFolderOperation(), a);
 
             for (int i = 0; i < processXRes.Length; i++)
             {

@@ -4,7 +4,7 @@ namespace ceo190K {
 		public void R(OperationContext context) {
 			this.C = new ODataService(context);
 			this.H(context);
-			this.C.f(context.nU("sourceid"), context.nU("destinationid"), context.nU("destinationentityset"));
+			this.C.f(context.GetInput("sourceid"), context.GetInput("destinationid"), context.GetInput("destinationentityset"));
 		}
 		public string c() {
 			return "";

@@ -4,7 +4,7 @@ namespace ceo190K {
 		public void R(OperationContext context) {
 			this.C = new ODataService(context);
 			this.H(context);
-			this.C.m(context.nU("sourceid"), context.nU("destinationid"));
+			this.C.m(context.GetInput("sourceid"), context.GetInput("destinationid"));
 		}
 		public string c() {
 			return "";

@@ -4,7 +4,7 @@ namespace ceo190K {
 		public void R(OperationContext context) {
 			this.C = new ODataService(context);
 			this.H(context);
-			this.C.W(context.nU(""));
+			this.C.W(context.GetInput(""));
 		}
 		public string c() {
 			return "";

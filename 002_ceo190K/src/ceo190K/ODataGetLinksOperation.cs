@@ -4,7 +4,7 @@ namespace ceo190K {
 		public void R(OperationContext context) {
 			this.C = new ODataService(context);
 			this.H(context);
-			this.C.B(context.nU("sourceid"), context.nU("destinationentityset"));
+			this.C.B(context.GetInput("sourceid"), context.GetInput("destinationentityset"));
 		}
 		public string c() {
 			return "";

@@ -4,7 +4,7 @@ namespace ceo190K {
 		public void R(OperationContext context) {
 			this.C = new ODataService(context);
 			this.H(context);
-			this.C.D(context.nU(""));
+			this.C.D(context.GetInput(""));
 		}
 		public string c() {
 			return "";

@@ -4,7 +4,7 @@ namespace ceo190K {
 		public void R(OperationContext context) {
 			this.C = new ODataService(context);
 			this.H(context);
-			this.C.f(context.nU("url"));
+			this.C.f(context.GetInput("url"));
 		}
 		public string c() {
 			return "";

@@ -9,7 +9,7 @@ namespace ceo190K {
         }
 
         public void p(OperationContext connection) {
-            tableName = connection.nU("tablename");
+            tableName = connection.GetInput("tablename");
             // With no entity set name given, the table name is used.
             if (entitySetName.Equals("")) {
                 entitySetName = tableName;
@@ -34,17 +34,17 @@ namespace ceo190K {
             // Table info is fetched only when a table is named and either views or resource URLs
             // need it.
             if (!AL.IsNullOrEmpty(tableName) && (navigationPropertiesAsViews || allowResourceUrl)) {
-                tableInfo = QueryHelpers.FindTable(connection, connection.nU("tablename"), true);
+                tableInfo = QueryHelpers.FindTable(connection, connection.GetInput("tablename"), true);
             }
 
             ODataMetadataOperation reader = new ODataMetadataOperation();
 
             bool isNavigationTable = false;
             // For navigation tables the entityset and resource URL properties are not set before
-            // Ud is called.
+            // RunAndPublish is called.
             if (tableInfo != null && (AL.EqualsIgnoreCase(tableInfo.GetExtraInfo("other:TableKind"), "navigation_set") || AL.EqualsIgnoreCase(tableInfo.GetExtraInfo("other:TableKind"), "navigation_single"))) {
                 isNavigationTable = true;
-                connection.Ud(reader, w);
+                connection.RunAndPublish(reader, w);
             } else {
                 // entityset is sent only when it differs from the table name.
                 if (tableName != null && !tableName.Equals(entitySetName)) {
@@ -61,7 +61,7 @@ namespace ceo190K {
                     }
                 }
 
-                connection.Ud(reader, w);
+                connection.RunAndPublish(reader, w);
             }
 
             columnSize = ddd.GetConnectionProperty("ColumnSize");
@@ -72,7 +72,7 @@ namespace ceo190K {
 
             try {
                 // Failure to read the real table names is ignored. Names then stay as generated.
-                TableInfo[] tables = ddd.GetTables(dcy.nU("catalogname"), dcy.nU("schemaname"), null);
+                TableInfo[] tables = ddd.GetTables(dcy.GetInput("catalogname"), dcy.GetInput("schemaname"), null);
 
                 foreach (TableInfo table in tables) {
                     // Only tables whose real name differs from their listed name are remapped.
@@ -83,7 +83,7 @@ namespace ceo190K {
             } catch (Exception) {
             }
 
-            dcy.qX().nv(true);
+            dcy.Output().nv(true);
 
             EdmModel metadata = reader.m();
 
@@ -795,30 +795,30 @@ namespace ceo190K {
 
             // When Etag support is on, the Etag column is marked as usable in WHERE clauses.
             if (ddb && AL.EqualsIgnoreCase(column.A, "etag")) {
-                dcy.Ul("other:IsValidInWhere", "true");
+                dcy.SetOutput("other:IsValidInWhere", "true");
             }
 
-            dcy.Ul("ColumnName", ODataRequestBuilder.bL(column.A));
-            dcy.Ul("IsKey", column.dgi ? "true" : "false");
+            dcy.SetOutput("ColumnName", ODataRequestBuilder.bL(column.A));
+            dcy.SetOutput("IsKey", column.dgi ? "true" : "false");
             if (!column.W) {
-                dcy.Ul("IsNullable", "false");
+                dcy.SetOutput("IsNullable", "false");
             }
 
             // Collection columns are always reported as string, whatever their element type.
             if (!column.dgj) {
-                dcy.Ul("DataTypeName", ODataRequestBuilder.Q(column.dgd));
+                dcy.SetOutput("DataTypeName", ODataRequestBuilder.Q(column.dgd));
             } else {
-                dcy.Ul("DataTypeName", "string");
+                dcy.SetOutput("DataTypeName", "string");
             }
 
-            dcy.Ul("IsReadOnly", column.V ? "true" : "false");
-            dcy.Ul("ColumnSize", column.E ?? "");
+            dcy.SetOutput("IsReadOnly", column.V ? "true" : "false");
+            dcy.SetOutput("ColumnSize", column.E ?? "");
             if (column.t > 0) {
-                dcy.Ul("NumericScale", "" + column.t);
+                dcy.SetOutput("NumericScale", "" + column.t);
             }
 
             if (column.R > 0) {
-                dcy.Ul("NumericPrecision", "" + column.R);
+                dcy.SetOutput("NumericPrecision", "" + column.R);
             }
 
             // A column without a description gets the generic dynamic-field text, passed through
@@ -827,76 +827,76 @@ namespace ceo190K {
                 column.dge = Describe("This field is dynamic and maps to the OData column with the same name.");
             }
 
-            dcy.Ul("Description", column.dge);
-            dcy.Ul("References", column.dgg);
+            dcy.SetOutput("Description", column.dge);
+            dcy.SetOutput("References", column.dgg);
 
             string columnTable = ODataRequestBuilder.bL(column.I);
-            dcy.Ul("TableName", columnTable);
-            dcy.Ul("required", column.H ? "true" : "false");
+            dcy.SetOutput("TableName", columnTable);
+            dcy.SetOutput("required", column.H ? "true" : "false");
 
             // Entity name and schema namespace are written only when the source table changes from
             // the previous column. lastEntityName lives on the instance, so this carries across
             // calls.
             if (!lastEntityName.Equals(column.q)) {
-                dcy.Ul("other:entityname", column.v);
-                dcy.Ul("other:schemanamespace", column.j);
+                dcy.SetOutput("other:entityname", column.v);
+                dcy.SetOutput("other:schemanamespace", column.j);
                 lastEntityName = column.q;
             }
 
-            dcy.Ul("other:internalcolumnname", column.f);
-            dcy.Ul("other:internaldatatype", column.h);
+            dcy.SetOutput("other:internalcolumnname", column.f);
+            dcy.SetOutput("other:internaldatatype", column.h);
             if (column.i) {
-                dcy.Ul("other:internalkey", "true");
+                dcy.SetOutput("other:internalkey", "true");
             }
 
             if (column.b) {
-                dcy.Ul("other:isnavigation", "true");
+                dcy.SetOutput("other:isnavigation", "true");
             }
 
             if (!AL.IsNullOrEmpty(column.P)) {
-                dcy.Ul("other:navigationentityset", column.P);
+                dcy.SetOutput("other:navigationentityset", column.P);
             }
 
             // A navigation target that is exposed as a table is named as the child table. One that
             // has a set but is not exposed is marked NOTEXPOSED.
             if (!AL.IsNullOrEmpty(column.X)) {
-                dcy.Ul("other:navgationreftable", column.X);
-                dcy.Ul("other:childtable", column.X);
+                dcy.SetOutput("other:navgationreftable", column.X);
+                dcy.SetOutput("other:childtable", column.X);
             } else if (!AL.IsNullOrEmpty(column.P)) {
-                dcy.Ul("other:childtable", "NOTEXPOSED");
+                dcy.SetOutput("other:childtable", "NOTEXPOSED");
             }
 
             // The collection flag is written unless it is exactly "false", which includes lists
             // such as "false,true".
             if (!AL.EqualsIgnoreCase(column.M, "false")) {
-                dcy.Ul("other:naviscollection", column.M);
+                dcy.SetOutput("other:naviscollection", column.M);
             }
 
             if (column.S) {
-                dcy.Ul("other:isenumeration", "true");
+                dcy.SetOutput("other:isenumeration", "true");
             }
 
             if (column.dgj) {
-                dcy.Ul("other:iscollection", "true");
+                dcy.SetOutput("other:iscollection", "true");
             }
 
             if (column.dgk) {
-                dcy.Ul("ispseudocolumn", "true");
+                dcy.SetOutput("ispseudocolumn", "true");
             }
 
             if (column.dgl) {
-                dcy.Ul("other:reflectvalue", "true");
+                dcy.SetOutput("other:reflectvalue", "true");
             }
 
             if (!AL.IsNullOrEmpty(column.G)) {
-                dcy.Ul("other:parententityset", column.G);
+                dcy.SetOutput("other:parententityset", column.G);
             }
 
             if (!AL.IsNullOrEmpty(column.O)) {
-                dcy.Ul("other:navproperty", column.O);
+                dcy.SetOutput("other:navproperty", column.O);
             }
 
-            dcy.qP();
+            dcy.Publish();
         }
 
         private string Describe(string description) {

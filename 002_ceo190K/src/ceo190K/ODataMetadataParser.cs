@@ -24,9 +24,9 @@ namespace ceo190K {
 
         public ODataMetadataParser(OperationContext settings) {
             dfv = settings;
-            string url = settings.nU("url");
-            if (!AL.IsNullOrEmpty(settings.nU(""))) {
-                url = settings.nU("");
+            string url = settings.GetInput("url");
+            if (!AL.IsNullOrEmpty(settings.GetInput(""))) {
+                url = settings.GetInput("");
             }
             if (!url.EndsWith("/")) {
                 url += "/";
@@ -45,8 +45,8 @@ namespace ceo190K {
             serviceUrl = url;
             metadata = new EdmModel();
             metadata.K = url;
-            getAnnotations = AL.ParseBool(settings.nU("getannotations"), false);
-            getFunctions = AL.ParseBool(settings.nU("getfunctions"), false);
+            getAnnotations = AL.ParseBool(settings.GetInput("getannotations"), false);
+            getFunctions = AL.ParseBool(settings.GetInput("getfunctions"), false);
             B = new XmlEventReader();
             B.L(this);
             B.Q(false);
@@ -153,7 +153,7 @@ namespace ceo190K {
                 throw new OperationException("xml", AL.ErrorMessage(parseError));
             }
             metadata.I = dga;
-            bool sortColumns = AL.ParseBool(dfv.nU("sortcolumns"), true);
+            bool sortColumns = AL.ParseBool(dfv.GetInput("sortcolumns"), true);
             if (includeEntityTypes) {
                 for (int index = 0; index < pendingComplexTypes.Size(); index++) {
                     EdmPendingComplexType pending = (EdmPendingComplexType)pendingComplexTypes.Get(index);

@@ -3,14 +3,14 @@ namespace ceo190K {
 	internal class ODataOperationBase {
 		protected internal ODataService C;
 		protected internal void H(OperationContext context) {
-			bool check = AL.IsNullOrEmpty(context.nU("odataversion"));
+			bool check = AL.IsNullOrEmpty(context.GetInput("odataversion"));
 			if (!check) {
-				this.C.yf(context.nU("odataversion"));
+				this.C.yf(context.GetInput("odataversion"));
 			}
 
-			check = AL.IsNullOrEmpty(context.nU("format"));
+			check = AL.IsNullOrEmpty(context.GetInput("format"));
 			if (!check) {
-				this.C.yG(context.nU("format"));
+				this.C.yG(context.GetInput("format"));
 			}
 		}
 	}

@@ -25,7 +25,7 @@ namespace ceo190K {
             if (!ddx)
                 ddx = ddd.eP("UseClientSidePaging", false);
             bool isNavigation = false;
-            parser = (SqlParser)h.nn("query");
+            parser = (SqlParser)h.GetObject("query");
             TableInfo table = QueryHelpers.FindTable(h, parser.GetSelect().GetTableName(), true);
             String entitySet = null;
             if (AL.IsNullOrEmpty(ddt))
@@ -52,8 +52,8 @@ namespace ceo190K {
             bool hasUrl = false;
             bool parentFiltered = false;
             w.SetAttribute("urltype", "search");
-            if (!AL.IsNullOrEmpty(h.nU("id")) && dda) {
-                w.SetAttribute("url", h.nU("id"));
+            if (!AL.IsNullOrEmpty(h.GetInput("id")) && dda) {
+                w.SetAttribute("url", h.GetInput("id"));
                 w.SetAttribute("urltype", "id");
                 hasUrl = true;
                 ddx = false;
@@ -108,7 +108,7 @@ namespace ceo190K {
                 if (!AL.IsNullOrEmpty(idUrl))
                     idUrl = "";
             }
-            INextPageSink pageProvider = (INextPageSink)h.nn("pageprovider");
+            INextPageSink pageProvider = (INextPageSink)h.GetObject("pageprovider");
             pageIndex = 0;
             // A top value is sent only when the query has a LIMIT, top is allowed, ddq.H() holds
             // and the table is not a navigation. Otherwise limit stays 0 and later checks treat it
@@ -127,7 +127,7 @@ namespace ceo190K {
                     // Without a next-row token the provider is only set up for its first call
                     // (size and a starting token) and the method returns before any URL or query
                     // option is built.
-                    if (AL.IsNullOrEmpty(h.nU("rows@next"))) {
+                    if (AL.IsNullOrEmpty(h.GetInput("rows@next"))) {
                         ((OffsetPageProvider)pageProvider).Q(false);
                         ((OffsetPageProvider)pageProvider).r(pageSize);
                         ((OffsetPageProvider)pageProvider).UM("foo");
@@ -137,21 +137,21 @@ namespace ceo190K {
                         // OffsetPageProvider.W parses the page token into a start offset (returned) and a page
                         // size (written to offsetOut[0]), so both deb and pageSize come from the
                         // same token.
-                        deb = OffsetPageProvider.W(h.nU("rows@next"), offsetOut);
+                        deb = OffsetPageProvider.W(h.GetInput("rows@next"), offsetOut);
                         pageSize = offsetOut[0];
                     }
                 }
             }
-            if (!AL.IsNullOrEmpty(h.nU("directurl"))) {
-                w.SetAttribute("directurl", h.nU("directurl"));
-                w.SetAttribute("url", h.nU("directurl"));
+            if (!AL.IsNullOrEmpty(h.GetInput("directurl"))) {
+                w.SetAttribute("directurl", h.GetInput("directurl"));
+                w.SetAttribute("url", h.GetInput("directurl"));
                 w.SetAttribute("urltype", "direct");
-                if (!AL.IsNullOrEmpty(h.nU("urltype")))
-                    w.SetAttribute("urltype", h.nU("urltype"));
+                if (!AL.IsNullOrEmpty(h.GetInput("urltype")))
+                    w.SetAttribute("urltype", h.GetInput("urltype"));
                 hasUrl = true;
             }
-            if (!AL.IsNullOrEmpty(h.nU("rows@next")) && !(pageProvider is OffsetPageProvider)) {
-                String nextRows = h.nU("rows@next");
+            if (!AL.IsNullOrEmpty(h.GetInput("rows@next")) && !(pageProvider is OffsetPageProvider)) {
+                String nextRows = h.GetInput("rows@next");
                 pageIndex = 0;
                 if (limit > 0)
                     dcz = true;
@@ -257,8 +257,8 @@ namespace ceo190K {
                     ddx = false;
                 w.SetAttribute("count", countMode);
             }
-            if (!AL.IsNullOrEmpty(h.nU("QueryOptions")))
-                w.SetAttribute("customqueryoptions", h.nU("QueryOptions"));
+            if (!AL.IsNullOrEmpty(h.GetInput("QueryOptions")))
+                w.SetAttribute("customqueryoptions", h.GetInput("QueryOptions"));
             if (!hasUrl && !AL.IsNullOrEmpty(v)) {
                 w.SetAttribute("tablehref", v);
                 w.SetAttribute("url", ddr);
@@ -290,7 +290,7 @@ namespace ceo190K {
                     }
                 }
                 if (AL.IsNullOrEmpty(tableHref)) {
-                    tableHref = h.nU("tablehref");
+                    tableHref = h.GetInput("tablehref");
                     if (AL.IsNullOrEmpty(tableHref))
                         tableHref = X + AL.EscapeUrl(parser.GetSelect().GetTableName());
                 }
@@ -312,7 +312,7 @@ namespace ceo190K {
             columnMap = o(columns, isNavigation);
             w.SetAttribute("useidurl", "" + dda);
             m();
-            h.ci(new ODataGetOperation(), w, this);
+            h.Run(new ODataGetOperation(), w, this);
             ProcessResult(lastResult, true);
             // A meta:keeppaging value on the first result makes the provider receive the resolved
             // next link. Relative links are resolved against X, and "cdataoffset" becomes
@@ -357,7 +357,7 @@ namespace ceo190K {
                 String url = SetDirectUrl(nextPage);
                 nextPage = "";
                 if (!AL.IsNullOrEmpty(rabbitHole) && !url.Contains("$expand")) {
-                    dcy.ci(new ODataGetOperation(), w, this);
+                    dcy.Run(new ODataGetOperation(), w, this);
                     if (AL.IsNullOrEmpty(nextPage))
                         nextPage = rabbitHole;
                 }
@@ -440,9 +440,9 @@ namespace ceo190K {
             if (!resolved) {
                 bool useIdUrl = dda;
                 dda = false;
-                String url = base.l(filters, QueryHelpers.FindTable(query, parentName, false), W(), false, query.qa(), "");
+                String url = base.l(filters, QueryHelpers.FindTable(query, parentName, false), W(), false, query.Input(), "");
                 if (!AL.IsNullOrEmpty(url)) {
-                    CollectParentKeys(columns, this.j, query.qa());
+                    CollectParentKeys(columns, this.j, query.Input());
                     dda = useIdUrl;
                     w.SetAttribute("url", url);
                     w.SetAttribute("tablehref", url);
@@ -475,8 +475,8 @@ namespace ceo190K {
         private static void CollectReflectValues(ColumnInfo[] columns, String property, OperationContext query, SqlConditionNode criteria, TypedHashtable<String, String> values) {
             foreach (ColumnInfo column in columns) {
                 if (!AL.IsNullOrEmpty(column.GetExtraInfo(property)) && AL.ParseBool(column.GetExtraInfo(property), false)) {
-                    if (query.nU(column.GetColumnName()) != null)
-                        values.Put(column.GetColumnName(), query.nU(column.GetColumnName()));
+                    if (query.GetInput(column.GetColumnName()) != null)
+                        values.Put(column.GetColumnName(), query.GetInput(column.GetColumnName()));
                     else if (criteria != null) {
                         String value = QueryHelpers.ColumnValue(criteria, column.GetColumnName());
                         if (!AL.IsNullOrEmpty(value))

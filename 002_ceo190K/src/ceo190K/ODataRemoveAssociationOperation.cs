@@ -7,12 +7,12 @@ namespace ceo190K {
 			this.A(context);
 		}
 		public void A(OperationContext context) {
-			string fromTable = dcy.nU("fromtable");
+			string fromTable = dcy.GetInput("fromtable");
 			ColumnInfo[] columns = QueryHelpers.GetColumns((IDataConnection)ddd, fromTable);
 			string fromKeyType = "";
 			string toKeyType = "";
 			string refTable = "";
-			string navProperty = context.nU("tonavigationproperty");
+			string navProperty = context.GetInput("tonavigationproperty");
 			bool isCollection = false;
 			string refSetUrl, fromSetUrl;
 			bool convertToGmt;
@@ -60,16 +60,16 @@ namespace ceo190K {
 			version = W();
 			w.SetAttribute("odataversion", W().ToString().Replace(',', '.'));
 			T(w, QueryHelpers.FindTable(context, fromTable, false));
-			w.SetAttribute("sourceid", fromSetUrl + "(" + ODataLiterals.H(fromKeyType, context.nU("fromid"), version, "", convertToGmt, f(), I(), this.Q(), "", true) + ")/");
+			w.SetAttribute("sourceid", fromSetUrl + "(" + ODataLiterals.H(fromKeyType, context.GetInput("fromid"), version, "", convertToGmt, f(), I(), this.Q(), "", true) + ")/");
 			w.SetAttribute("destinationentityset", navProperty);
 			check = !isCollection || !(version < 4d);
 			if (!check) {
-				w.SetAttribute("destinationid", navProperty + "(" + ODataLiterals.H(toKeyType, context.nU("toid"), version, "", convertToGmt, f(), I(), this.Q(), "", true) + ")");
+				w.SetAttribute("destinationid", navProperty + "(" + ODataLiterals.H(toKeyType, context.GetInput("toid"), version, "", convertToGmt, f(), I(), this.Q(), "", true) + ")");
 			}
 			else {
 				check = !isCollection || !(version >= 4d);
 				if (!check) {
-					w.SetAttribute("destinationid", refSetUrl + "(" + ODataLiterals.H(toKeyType, context.nU("toid"), version, "", convertToGmt, f(), I(), this.Q(), "", true) + ")/");
+					w.SetAttribute("destinationid", refSetUrl + "(" + ODataLiterals.H(toKeyType, context.GetInput("toid"), version, "", convertToGmt, f(), I(), this.Q(), "", true) + ")/");
 				}
 				else {
 					check = isCollection || !(version <= 3d);
@@ -79,13 +79,13 @@ namespace ceo190K {
 				}
 			}
 
-			context.ci((IOperation)new ODataDeleteLinkOperation(), w, (IItemSink)this);
+			context.Run((IOperation)new ODataDeleteLinkOperation(), w, (IItemSink)this);
 		}
 		public string c() {
 			return "";
 		}
 		public void Ut(OperationItem response) {
-			dcy.qP();
+			dcy.Publish();
 		}
 		protected internal bool dfp = false;
 	}

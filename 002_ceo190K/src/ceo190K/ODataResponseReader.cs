@@ -177,33 +177,33 @@ namespace ceo190K {
             dfv = settings;
             // The OData version is applied first, since ConfigureJson picks paths by version
             // through dga.
-            yf(settings.nU("odataversion"));
-            this.useIdUrl = AL.ParseBool(dfv.nU("useidurl"), useIdUrl);
+            yf(settings.GetInput("odataversion"));
+            this.useIdUrl = AL.ParseBool(dfv.GetInput("useidurl"), useIdUrl);
             // Every "parentid:*" setting is stored under its key with the first 9 characters
             // removed. That is the length of "parentid:", so "parentid:Orders" is stored as
             // "Orders".
-            string[] parentIdKeys = settings.qa().NamesMatching("parentid:*");
+            string[] parentIdKeys = settings.Input().NamesMatching("parentid:*");
             string key;
             foreach (string entry in parentIdKeys) {
                 key = entry;
-                parentIds.Put(StringHelpers.Substring(key, 9), settings.nU(key));
+                parentIds.Put(StringHelpers.Substring(key, 9), settings.GetInput(key));
             }
-            if (!AL.IsNullOrEmpty(dfv.nU("format"))) {
+            if (!AL.IsNullOrEmpty(dfv.GetInput("format"))) {
                 // The format is upper-cased so that the later comparisons with "JSON" and "XML"
                 // match whatever case the setting used.
-                dfx = dfv.nU("format").ToUpper();
+                dfx = dfv.GetInput("format").ToUpper();
             }
-            if (!AL.IsNullOrEmpty(dfv.nU("collectionformat"))) {
-                CollectionFormat = dfv.nU("collectionformat").ToLower();
+            if (!AL.IsNullOrEmpty(dfv.GetInput("collectionformat"))) {
+                CollectionFormat = dfv.GetInput("collectionformat").ToLower();
             }
-            if (!AL.IsNullOrEmpty(dfv.nU("pushOnNavigation"))) {
-                this.NavigationProperty = dfv.nU("pushOnNavigation");
+            if (!AL.IsNullOrEmpty(dfv.GetInput("pushOnNavigation"))) {
+                this.NavigationProperty = dfv.GetInput("pushOnNavigation");
             }
-            if (!AL.IsNullOrEmpty(dfv.nU("parentType"))) {
-                parentType = dfv.nU("parentType");
+            if (!AL.IsNullOrEmpty(dfv.GetInput("parentType"))) {
+                parentType = dfv.GetInput("parentType");
             }
-            if (!AL.IsNullOrEmpty(dfv.nU("navigationType"))) {
-                navigationType = dfv.nU("navigationType");
+            if (!AL.IsNullOrEmpty(dfv.GetInput("navigationType"))) {
+                navigationType = dfv.GetInput("navigationType");
             }
             // JSON is configured before XML. ConfigureJson may change parentType from a navigation
             // value to "EntitySet" or "Singleton", and ConfigureXml then sees the changed value.
@@ -331,13 +331,13 @@ namespace ceo190K {
                         // With no next link, paging still continues with the marker "cdataoffset",
                         // but only when the reader reached the end of an object and a "top" limit
                         // was given.
-                        if (this.pagingReader.x() && !AL.IsNullOrEmpty(this.dfv.nU("top"))) {
-                            this.dfv.Ul("meta:keeppaging", "cdataoffset");
-                            this.dfv.qP();
+                        if (this.pagingReader.x() && !AL.IsNullOrEmpty(this.dfv.GetInput("top"))) {
+                            this.dfv.SetOutput("meta:keeppaging", "cdataoffset");
+                            this.dfv.Publish();
                         }
                     } else {
-                        this.dfv.Ul("meta:keeppaging", this.pagingReader.NextLink);
-                        this.dfv.qP();
+                        this.dfv.SetOutput("meta:keeppaging", this.pagingReader.NextLink);
+                        this.dfv.Publish();
                     }
                 }
             }
@@ -347,8 +347,8 @@ namespace ceo190K {
             if (this.xmlReader != null) {
                 this.xmlReader.Q();
                 if (this.xmlReader.B == 0 && !AL.IsNullOrEmpty(this.xmlReader.o)) {
-                    this.dfv.Ul("meta:keeppaging", this.xmlReader.o);
-                    this.dfv.qP();
+                    this.dfv.SetOutput("meta:keeppaging", this.xmlReader.o);
+                    this.dfv.Publish();
                 }
             }
         }
@@ -431,8 +431,8 @@ namespace ceo190K {
         /// </summary>
         private void ConfigureJson(OperationContext settings) {
             string[] collections = null;
-            if (!AL.IsNullOrEmpty(settings.nU("collections"))) {
-                collections = AL.SplitCommaList(settings.nU("collections"), true);
+            if (!AL.IsNullOrEmpty(settings.GetInput("collections"))) {
+                collections = AL.SplitCommaList(settings.GetInput("collections"), true);
             }
             OrderedNameMap map = new OrderedNameMap();
             OrderedNameMap collectionMap = new OrderedNameMap();
@@ -453,12 +453,12 @@ namespace ceo190K {
                 resultsPath = "/json/d/";
             }
             string entityName = "";
-            if (!AL.IsNullOrEmpty(settings.nU("xpathentityname"))) {
-                entityName = settings.nU("xpathentityname");
+            if (!AL.IsNullOrEmpty(settings.GetInput("xpathentityname"))) {
+                entityName = settings.GetInput("xpathentityname");
             }
-            int subRepeatCount = dfv.ni("subrepeatXPaths");
+            int subRepeatCount = dfv.CountInput("subrepeatXPaths");
             for (int index = 0; index < subRepeatCount; index++) {
-                subPaths.Add(dfv.Un("subrepeatXPaths", index));
+                subPaths.Add(dfv.GetInputAt("subrepeatXPaths", index));
             }
             if (!AL.IsNullOrEmpty(this.NavigationProperty)) {
                 if (this.pagingReader == null) {
@@ -513,8 +513,8 @@ namespace ceo190K {
                             repeatPaths.Add("/json/" + this.NavigationProperty);
                             // For a singleton parent, the custom element map is prefixed with
                             // "/json/" and applied before the "/json/d/" paths are added.
-                            for (int index = 0; index < settings.ni("elementmap:path"); index++) {
-                                map.Put("/json/" + settings.Un("elementmap:path", index), settings.Un("elementmap:name", index));
+                            for (int index = 0; index < settings.CountInput("elementmap:path"); index++) {
+                                map.Put("/json/" + settings.GetInputAt("elementmap:path", index), settings.GetInputAt("elementmap:name", index));
                             }
                             this.AddEntryPaths(map, repeatPaths, subPaths, collectionMap, collections);
                             if (this.navigationType.Equals("Collection")) {
@@ -550,14 +550,14 @@ namespace ceo190K {
                 this.jsonReader.Y('_');
                 // Custom repeat paths, when given, replace all the standard entity-set and
                 // singleton paths.
-                if (settings.ni("setcustompaths") > 0) {
-                    for (int index = 0; index < settings.ni("setcustompaths"); index++) {
-                        repeatPaths.Add(settings.Un("setcustompaths", index));
+                if (settings.CountInput("setcustompaths") > 0) {
+                    for (int index = 0; index < settings.CountInput("setcustompaths"); index++) {
+                        repeatPaths.Add(settings.GetInputAt("setcustompaths", index));
                     }
                 } else {
                     // The "id" url type means the response is a single entity, so it uses the root
                     // or "d" paths even for an entity set.
-                    if (this.parentType.Equals("EntitySet") && !"id".Equals(settings.nU("urltype"))) {
+                    if (this.parentType.Equals("EntitySet") && !"id".Equals(settings.GetInput("urltype"))) {
                         repeatPaths.Add("/json/d/results" + entityName);
                         repeatPaths.Add("/json/value" + entityName);
                         AddRenamePaths(settings, "/json/d/results/", map);
@@ -584,15 +584,15 @@ namespace ceo190K {
                     string path = (string)iterator.Key();
                     map.Put(path, collectionMap.Get(path));
                 }
-                for (int index = 0; index < settings.ni("elementmap:path"); index++) {
-                    map.Put("/json/" + settings.Un("elementmap:path", index), settings.Un("elementmap:name", index));
+                for (int index = 0; index < settings.CountInput("elementmap:path"); index++) {
+                    map.Put("/json/" + settings.GetInputAt("elementmap:path", index), settings.GetInputAt("elementmap:name", index));
                 }
                 // The repeat-name element map is built only when "setrepeatnameelementmap"
                 // converts to true.
-                if (AL.ParseBool(dfv.nU("setrepeatnameelementmap"), false)) {
+                if (AL.ParseBool(dfv.GetInput("setrepeatnameelementmap"), false)) {
                     OrderedNameMap repeatNameMap = new OrderedNameMap();
-                    for (int index = 0; index < settings.ni("repeatnameelementmap:path"); index++) {
-                        repeatNameMap.Put("/json/" + settings.Un("repeatnameelementmap:path", index), settings.Un("repeatnameelementmap:name", index));
+                    for (int index = 0; index < settings.CountInput("repeatnameelementmap:path"); index++) {
+                        repeatNameMap.Put("/json/" + settings.GetInputAt("repeatnameelementmap:path", index), settings.GetInputAt("repeatnameelementmap:name", index));
                     }
                     this.jsonReader.K(repeatNameMap);
                 }
@@ -605,9 +605,9 @@ namespace ceo190K {
         /// paired with the "rename" value at the same index.
         /// </summary>
         private static void AddRenamePaths(OperationContext settings, string prefix, OrderedNameMap map) {
-            if (settings.ni("renamepath") > 0) {
-                for (int index = 0; index < settings.ni("renamepath"); index++) {
-                    map.Put(prefix + settings.Un("renamepath", index), settings.Un("rename", index));
+            if (settings.CountInput("renamepath") > 0) {
+                for (int index = 0; index < settings.CountInput("renamepath"); index++) {
+                    map.Put(prefix + settings.GetInputAt("renamepath", index), settings.GetInputAt("rename", index));
                 }
             }
         }
@@ -623,8 +623,8 @@ namespace ceo190K {
             this.xmlReader.Z(this);
             this.xmlReader.I(false);
             string[] collections = null;
-            if (!AL.IsNullOrEmpty(settings.nU("collections"))) {
-                collections = AL.SplitCommaList(settings.nU("collections"), true);
+            if (!AL.IsNullOrEmpty(settings.GetInput("collections"))) {
+                collections = AL.SplitCommaList(settings.GetInput("collections"), true);
             }
             OrderedNameMap map = new OrderedNameMap();
             OrderedNameMap collectionMap = new OrderedNameMap();
@@ -633,8 +633,8 @@ namespace ceo190K {
             // Feed-level links are captured as link_rel and link_href columns.
             map.Put("/feed/link@rel", "link_rel");
             map.Put("/feed/link@href", "link_href");
-            if (!AL.IsNullOrEmpty(settings.nU("repeatpath"))) {
-                repeatPaths.Add(settings.nU("repeatpath"));
+            if (!AL.IsNullOrEmpty(settings.GetInput("repeatpath"))) {
+                repeatPaths.Add(settings.GetInput("repeatpath"));
             } else {
                 // Navigation children are read from inline feeds or entries nested under a link
                 // element of the parent entry. A collection navigation nests a feed, a single
@@ -720,8 +720,8 @@ namespace ceo190K {
             }
             index = 0;
             if (headers != null) {
-                OrderedNameMap columns = (OrderedNameMap)settings.qX().nc();
-                ObjectList values = (ObjectList)settings.qX().nt();
+                OrderedNameMap columns = (OrderedNameMap)settings.Output().nc();
+                ObjectList values = (ObjectList)settings.Output().nt();
                 // The fullurl column is added once. Its value list is padded with nulls up to the
                 // new column's position so the url lines up with it. For example, with 3 columns
                 // before it, fullurl gets index 3 and the list is padded to 3 entries first.
@@ -738,8 +738,8 @@ namespace ceo190K {
                     // header.
                     index++;
                     string name = (string)iterator.Key();
-                    settings.qX().ch("odata:header_name", name, index);
-                    settings.qX().ch("odata:header_value", (string)headers.Get(name), index);
+                    settings.Output().ch("odata:header_name", name, index);
+                    settings.Output().ch("odata:header_value", (string)headers.Get(name), index);
                 }
             }
             if (cookies != null) {
@@ -751,10 +751,10 @@ namespace ceo190K {
                     builder.Append((builder.Length() > 0 ? "; " : "")).Append(name).Append("=").Append(cookies.Get(name));
                 }
                 index++;
-                settings.qX().ch("odata:header_name", "cookies", index);
-                settings.qX().ch("odata:header_value", builder.ToString(), index);
+                settings.Output().ch("odata:header_name", "cookies", index);
+                settings.Output().ch("odata:header_value", builder.ToString(), index);
             }
-            settings.qP();
+            settings.Publish();
         }
         public void cF(SimpleList<OperationItem> rows) {
         }

@@ -35,26 +35,26 @@ namespace ceo190K {
                     dfv = options;
                     
                     //Use Custom Date Format if Specified
-                    if (!AL.IsNullOrEmpty(dfv.nU("DateTimeFormat"))) {
-                        dfy = dfv.nU("DateTimeFormat");
+                    if (!AL.IsNullOrEmpty(dfv.GetInput("DateTimeFormat"))) {
+                        dfy = dfv.GetInput("DateTimeFormat");
                     }
-                    if (!AL.IsNullOrEmpty(dfv.nU("DateFormat"))) {
-                        e = dfv.nU("DateFormat");
+                    if (!AL.IsNullOrEmpty(dfv.GetInput("DateFormat"))) {
+                        e = dfv.GetInput("DateFormat");
                     }
-                    if (!AL.IsNullOrEmpty(dfv.nU("DateTimeOffsetFormat"))) {
-                        dfz = dfv.nU("DateTimeOffsetFormat");
+                    if (!AL.IsNullOrEmpty(dfv.GetInput("DateTimeOffsetFormat"))) {
+                        dfz = dfv.GetInput("DateTimeOffsetFormat");
                     }
-                    if (!AL.IsNullOrEmpty(dfv.nU("ConvertToTimezone"))) {
-                        P = dfv.nU("ConvertToTimezone");
+                    if (!AL.IsNullOrEmpty(dfv.GetInput("ConvertToTimezone"))) {
+                        P = dfv.GetInput("ConvertToTimezone");
                     }
-                    if (!AL.IsNullOrEmpty(dfv.nU("useidurl"))) {
-                        dgc = AL.ParseBool(dfv.nU("useidurl"), dgc);
+                    if (!AL.IsNullOrEmpty(dfv.GetInput("useidurl"))) {
+                        dgc = AL.ParseBool(dfv.GetInput("useidurl"), dgc);
                     }
                 }
                 public void m(string url, string mode, string method) {
-                    SetCharset(dfv.nU("charset"));
+                    SetCharset(dfv.GetInput("charset"));
 
-                    HttpRequestSettings request = new HttpRequestSettings(dfv.qa());
+                    HttpRequestSettings request = new HttpRequestSettings(dfv.Input());
 
                     if(AL.IsNullOrEmpty(method)) {
                         method = "GET";
@@ -62,7 +62,7 @@ namespace ceo190K {
                         method = method.ToUpper();
                     }
 
-                    string count = dfv.nU("count");
+                    string count = dfv.GetInput("count");
 
                     if(mode.Equals("search") || mode.Equals("id") || mode.Equals("entityhref")) {
                         if(!AL.IsNullOrEmpty(J)) {
@@ -75,8 +75,8 @@ namespace ceo190K {
                     }
 
                     ODataResponseReader reader = new ODataResponseReader(dfv);
-                    if(AL.IsNullOrEmpty(J) && !AL.IsNullOrEmpty(dfv.nU("baseurl"))) {
-                        J = dfv.nU("baseurl");
+                    if(AL.IsNullOrEmpty(J) && !AL.IsNullOrEmpty(dfv.GetInput("baseurl"))) {
+                        J = dfv.GetInput("baseurl");
                     }
                     if(!J.EndsWith("/")) {
                         J = J = J + "/";
@@ -85,14 +85,14 @@ namespace ceo190K {
                     if(mode.Equals("id")) {
                         reader.dgp = true;
                     }
-                    if("Singleton".Equals(dfv.nU("kind"))) {
+                    if("Singleton".Equals(dfv.GetInput("kind"))) {
                         reader.Y = true;
                     }
-                    if(!AL.IsNullOrEmpty(dfv.nU("collectionformat"))) {
-                        reader.dgq = dfv.nU("collectionformat").ToLower();
+                    if(!AL.IsNullOrEmpty(dfv.GetInput("collectionformat"))) {
+                        reader.dgq = dfv.GetInput("collectionformat").ToLower();
                     }
-                    if(!AL.IsNullOrEmpty(dfv.nU("pushOnNavigation"))) {
-                        reader.f = dfv.nU("pushOnNavigation");
+                    if(!AL.IsNullOrEmpty(dfv.GetInput("pushOnNavigation"))) {
+                        reader.f = dfv.GetInput("pushOnNavigation");
                     }
                     if(AL.IsNullOrEmpty(count) || !count.ToLower().Equals("countonly")) {
                         AddAcceptHeader(request);
@@ -102,7 +102,7 @@ namespace ceo190K {
 
                     url = AL.Replace(url,"&apos;","'");
 
-                    string postData = dfv.nU("postdata");
+                    string postData = dfv.GetInput("postdata");
                     if(AL.IsNullOrEmpty(postData)) {
                         postData = "";
                     }
@@ -127,9 +127,9 @@ namespace ceo190K {
                                 offset = 3;
                             }
                         } 
-                        dfv.qX().nv(true);
-                        dfv.qX().SetAttribute("count", AL.Utf8Text(body,offset,body.Length - offset));
-                        dfv.qP();
+                        dfv.Output().nv(true);
+                        dfv.Output().SetAttribute("count", AL.Utf8Text(body,offset,body.Length - offset));
+                        dfv.Publish();
                     }
                 }
                 public virtual EdmModel gX() {
@@ -140,27 +140,27 @@ namespace ceo190K {
                 }
                 public void L(bool option) {
                     dfx = "XML";
-                    SetCharset(dfv.nU("charset"));
+                    SetCharset(dfv.GetInput("charset"));
 
                     ODataMetadataParser parser = new ODataMetadataParser(dfv);
                     parser.yf(dga.ToString());
                     parser.yG(dfx);
                     parser.Y(option);
 
-                    if(!AL.IsNullOrEmpty(dfv.nU("_metadatafile"))) {
-                        parser.ac(dfv.nU("_metadatafile"));
+                    if(!AL.IsNullOrEmpty(dfv.GetInput("_metadatafile"))) {
+                        parser.ac(dfv.GetInput("_metadatafile"));
                         parser.gM();
                     }else{
                         string url = "";
-                        if(!AL.IsNullOrEmpty(dfv.nU("_odataserviceurl"))) {
-                            url = T(dfv.nU("_odataserviceurl"),"metadata");
+                        if(!AL.IsNullOrEmpty(dfv.GetInput("_odataserviceurl"))) {
+                            url = T(dfv.GetInput("_odataserviceurl"),"metadata");
                         }else if(!AL.IsNullOrEmpty(J)) {
                             url = T(J,"metadata");
                         }else{
-                            url = T(dfv.nU("url"),"metadata");
+                            url = T(dfv.GetInput("url"),"metadata");
                         }
 
-                        HttpRequestSettings request = new HttpRequestSettings(dfv.qa());
+                        HttpRequestSettings request = new HttpRequestSettings(dfv.Input());
                         AddVersionHeaders(request);
 
                         if(request.Cy().Contains("accept")) {
@@ -177,17 +177,17 @@ namespace ceo190K {
                     this.ReadServiceDocument(true);
                 }
                 private void ReadServiceDocument(bool option) {
-                    SetCharset(dfv.nU("charset"));
+                    SetCharset(dfv.GetInput("charset"));
 
-                    HttpRequestSettings request = new HttpRequestSettings(dfv.qa());
+                    HttpRequestSettings request = new HttpRequestSettings(dfv.Input());
 
                     string serviceUrl = "";
-                    if(!AL.IsNullOrEmpty(dfv.nU("_odataserviceurl"))) {
-                        serviceUrl = dfv.nU("_odataserviceurl");
+                    if(!AL.IsNullOrEmpty(dfv.GetInput("_odataserviceurl"))) {
+                        serviceUrl = dfv.GetInput("_odataserviceurl");
                     }else if(!AL.IsNullOrEmpty(J)) {
                         serviceUrl = ValidateUrl(J);
                     }else{
-                        serviceUrl = ValidateUrl(dfv.nU("url"));
+                        serviceUrl = ValidateUrl(dfv.GetInput("url"));
                     }
 
                     if(AL.IsNullOrEmpty(J)) {
@@ -202,7 +202,7 @@ namespace ceo190K {
 
                     AddVersionHeaders(request);
 
-                    bool allowResourceUrl = AL.ParseBool(dfv.nU("allowresourceurl"), false);
+                    bool allowResourceUrl = AL.ParseBool(dfv.GetInput("allowresourceurl"), false);
 
                     TablesFeedReader parser = new TablesFeedReader(dfv);
                     parser.G(option);
@@ -212,8 +212,8 @@ namespace ceo190K {
                         parser.J = parser.J + "/";
                     }
 
-                    if(!AL.IsNullOrEmpty(dfv.nU("customurlparams"))) {
-                        serviceUrl = serviceUrl + "?" + dfv.nU("customurlparams");
+                    if(!AL.IsNullOrEmpty(dfv.GetInput("customurlparams"))) {
+                        serviceUrl = serviceUrl + "?" + dfv.GetInput("customurlparams");
                     }
                     SendRequest(serviceUrl,"",request,parser,"GET",false,"");
 
@@ -231,19 +231,19 @@ namespace ceo190K {
                                 }
                                 parser.T();
                                 SendRequest(serviceUrl,"",request,parser,"GET",false,"");
-                                dfv.Ul("_odataserviceurl",serviceUrl);
+                                dfv.SetOutput("_odataserviceurl",serviceUrl);
                             }catch(System.Exception) {}
                         }
                     }
                     parser.gM();
                     if(parser.o().Length > 0) {
-                        dfv.Ul("_odatatablefeeddata",parser.o());
-                        dfv.qP();
+                        dfv.SetOutput("_odatatablefeeddata",parser.o());
+                        dfv.Publish();
                     }
                 }
                 public void D(string method) {
-                    SetCharset(dfv.nU("charset"));
-                    HttpRequestSettings request = new HttpRequestSettings(dfv.qa());
+                    SetCharset(dfv.GetInput("charset"));
+                    HttpRequestSettings request = new HttpRequestSettings(dfv.Input());
                     if(dfx.Equals("")) {
                         dfx = "XML";
                     }
@@ -256,13 +256,13 @@ namespace ceo190K {
                     if(!AL.IsNullOrEmpty(J)) {
                         url = T(J,"insert");
                     }else{
-                        url = T(dfv.nU("url"),"insert");
+                        url = T(dfv.GetInput("url"),"insert");
                     }
                     this.AddRequestDigest(request,url);
 
                     this.A();
 
-                    string postData = dfv.nU("postdata");
+                    string postData = dfv.GetInput("postdata");
                     if(postData == null) {
                         postData = "";
                     }
@@ -279,16 +279,16 @@ namespace ceo190K {
 
                     if(AL.IsNullOrEmpty(postData)) {
                         if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
-                            postData = ODataLiterals.Y("",link,"",dfv.nU("schemanamespace") , dfv.nU("entityname") , this.u, dga, e, dfy, dfz, this.P, "insert");
+                            postData = ODataLiterals.Y("",link,"",dfv.GetInput("schemanamespace") , dfv.GetInput("entityname") , this.u, dga, e, dfy, dfz, this.P, "insert");
                         }else{
-                            postData = ODataLiterals.Y("",link,"",dfv.nU("schemanamespace") , dfv.nU("entityname") , this.u, dga, e, dfy, dfz, AL.ParseBool(dfv.nU("excludeType"), false), this.P, "insert");
+                            postData = ODataLiterals.Y("",link,"",dfv.GetInput("schemanamespace") , dfv.GetInput("entityname") , this.u, dga, e, dfy, dfz, AL.ParseBool(dfv.GetInput("excludeType"), false), this.P, "insert");
                         }
                     }
 
                     ODataResponseReader reader = new ODataResponseReader(dfv);
                     reader.dgp = true;
-                    if(!AL.IsNullOrEmpty(dfv.nU("collectionformat"))) {
-                        reader.dgq = dfv.nU("collectionformat").ToLower();
+                    if(!AL.IsNullOrEmpty(dfv.GetInput("collectionformat"))) {
+                        reader.dgq = dfv.GetInput("collectionformat").ToLower();
                     }
                     
                     SentRequest response = null;
@@ -302,19 +302,19 @@ namespace ceo190K {
                     }
                     HttpExchange http = response.L;
                     if(http.F().ContainsKey("etag")) {
-                        dfv.Ul("entry:entry_etag",(string)http.F().Get("etag"));
+                        dfv.SetOutput("entry:entry_etag",(string)http.F().Get("etag"));
                     }
 
                     if(http.W() == 204) {
                         if(http.F().ContainsKey("odata-entityid")) {
-                            dfv.Ul("id",(string)http.F().Get("odata-entityid"));
+                            dfv.SetOutput("id",(string)http.F().Get("odata-entityid"));
                         }
-                        dfv.qP();
+                        dfv.Publish();
                     }
                 }
                 public void Q(string method) {
-                    SetCharset(dfv.nU("charset"));
-                    HttpRequestSettings request = new HttpRequestSettings(dfv.qa());
+                    SetCharset(dfv.GetInput("charset"));
+                    HttpRequestSettings request = new HttpRequestSettings(dfv.Input());
 
                     if(dfx.Equals("")) {
                         dfx = "XML";
@@ -331,14 +331,14 @@ namespace ceo190K {
                     }
 
                     string url = "";
-                    if(!AL.IsNullOrEmpty(dfv.nU("id"))) {
-                        url = ValidateUrl(dfv.nU("id"));
+                    if(!AL.IsNullOrEmpty(dfv.GetInput("id"))) {
+                        url = ValidateUrl(dfv.GetInput("id"));
                     }else{
                         throw new WrappedOperationException("You must specify the id in order to perform an update operation.");
                     }
 
-                    if(!AL.IsNullOrEmpty(dfv.nU("customurlparams"))) {
-                        url = url + "?" + dfv.nU("customurlparams");
+                    if(!AL.IsNullOrEmpty(dfv.GetInput("customurlparams"))) {
+                        url = url + "?" + dfv.GetInput("customurlparams");
                     }
                     this.AddRequestDigest(request,url);
 
@@ -352,12 +352,12 @@ namespace ceo190K {
                     }
 
                     bool useEtags = true;
-                    if(!AL.IsNullOrEmpty(dfv.nU("useetags"))) {
-                        useEtags = YesNoSetting.Parse(dfv.nU("useetags"));
+                    if(!AL.IsNullOrEmpty(dfv.GetInput("useetags"))) {
+                        useEtags = YesNoSetting.Parse(dfv.GetInput("useetags"));
                     }
                     if(useEtags) {
-                        if(!AL.IsNullOrEmpty(dfv.nU("etag"))) {
-                            request.A("If-Match",dfv.nU("etag"));
+                        if(!AL.IsNullOrEmpty(dfv.GetInput("etag"))) {
+                            request.A("If-Match",dfv.GetInput("etag"));
                         }else{
                             request.A("If-Match","*");
                         }
@@ -365,7 +365,7 @@ namespace ceo190K {
 
                     this.A();
 
-                    string postData = dfv.nU("postdata");
+                    string postData = dfv.GetInput("postdata");
                     if(postData == null) {
                         postData = "";
                     }
@@ -379,9 +379,9 @@ namespace ceo190K {
                     }
                     if(AL.IsNullOrEmpty(postData)) {
                         if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
-                            postData = ODataLiterals.Y(url,link,"",dfv.nU("schemanamespace") , dfv.nU("entityname") , this.u, dga, e, dfy, dfz, this.P, "update");
+                            postData = ODataLiterals.Y(url,link,"",dfv.GetInput("schemanamespace") , dfv.GetInput("entityname") , this.u, dga, e, dfy, dfz, this.P, "update");
                         }else{
-                            postData = ODataLiterals.Y("",link,"",dfv.nU("schemanamespace") , dfv.nU("entityname") , this.u, dga, e, dfy, dfz, AL.ParseBool(dfv.nU("excludeType"), false), this.P, "insert");
+                            postData = ODataLiterals.Y("",link,"",dfv.GetInput("schemanamespace") , dfv.GetInput("entityname") , this.u, dga, e, dfy, dfz, AL.ParseBool(dfv.GetInput("excludeType"), false), this.P, "insert");
                         }
                     }
 
@@ -391,13 +391,13 @@ namespace ceo190K {
                         request.A("x-http-method",method);
                         SendRequest(url,postData,request,null,"POST",false,"id");
                     }
-                    dfv.Ul("success","true");
-                    dfv.Ul("id",dfv.nU("id"));
-                    dfv.qP();
+                    dfv.SetOutput("success","true");
+                    dfv.SetOutput("id",dfv.GetInput("id"));
+                    dfv.Publish();
                 }
                 public void W(string method) {
-                    SetCharset(dfv.nU("charset"));
-                    HttpRequestSettings request = new HttpRequestSettings(dfv.qa());
+                    SetCharset(dfv.GetInput("charset"));
+                    HttpRequestSettings request = new HttpRequestSettings(dfv.Input());
 
                     string url = "";
                     if(AL.IsNullOrEmpty(method)) {
@@ -405,14 +405,14 @@ namespace ceo190K {
                     }else{
                         method = method.ToUpper();
                     }
-                    if(!AL.IsNullOrEmpty(dfv.nU("id"))) {
-                        url = ValidateUrl(dfv.nU("id"));
+                    if(!AL.IsNullOrEmpty(dfv.GetInput("id"))) {
+                        url = ValidateUrl(dfv.GetInput("id"));
                     }else{
                         throw new WrappedOperationException("You must specify the id in order to perform a delete operation.");
                     }
 
-                    if(!AL.IsNullOrEmpty(dfv.nU("customurlparams"))) {
-                        url = url + "?" + dfv.nU("customurlparams");
+                    if(!AL.IsNullOrEmpty(dfv.GetInput("customurlparams"))) {
+                        url = url + "?" + dfv.GetInput("customurlparams");
                     }
 
                     this.AddRequestDigest(request,url);
@@ -420,12 +420,12 @@ namespace ceo190K {
                     AddVersionHeaders(request);
 
                     bool useEtags = true;
-                    if(!AL.IsNullOrEmpty(dfv.nU("useetags"))) {
-                        useEtags = YesNoSetting.Parse(dfv.nU("useetags"));
+                    if(!AL.IsNullOrEmpty(dfv.GetInput("useetags"))) {
+                        useEtags = YesNoSetting.Parse(dfv.GetInput("useetags"));
                     }
                     if(useEtags) {
-                        if(!AL.IsNullOrEmpty(dfv.nU("etag"))) {
-                            request.A("If-Match",dfv.nU("etag"));
+                        if(!AL.IsNullOrEmpty(dfv.GetInput("etag"))) {
+                            request.A("If-Match",dfv.GetInput("etag"));
                         }else{
                             request.A("If-Match","*");
                         }
@@ -441,22 +441,22 @@ namespace ceo190K {
                     }
                 }
                 public void S() {
-                    HttpRequestSettings request = new HttpRequestSettings(dfv.qa());
+                    HttpRequestSettings request = new HttpRequestSettings(dfv.Input());
 
                     string url = "";
                     if(!AL.IsNullOrEmpty(J)) {
                         url = J + (J.EndsWith("/") ? "" : "/") + "$batch";
                     }else{
-                        url = dfv.nU("url") + (dfv.nU("url").EndsWith("/") ? "" : "/") + "$batch";
+                        url = dfv.GetInput("url") + (dfv.GetInput("url").EndsWith("/") ? "" : "/") + "$batch";
                     }
 
-                    if(!AL.IsNullOrEmpty(dfv.nU("customurlparams"))) {
-                        url = url + "?" + dfv.nU("customurlparams");
+                    if(!AL.IsNullOrEmpty(dfv.GetInput("customurlparams"))) {
+                        url = url + "?" + dfv.GetInput("customurlparams");
                     }
 
                     bool continueOnError = false;
-                    if(!AL.IsNullOrEmpty(dfv.nU("continueonerror"))) {
-                        continueOnError = AL.ParseBool(dfv.nU("continueonerror"),false);
+                    if(!AL.IsNullOrEmpty(dfv.GetInput("continueonerror"))) {
+                        continueOnError = AL.ParseBool(dfv.GetInput("continueonerror"),false);
                     }
 
                     AddVersionHeaders(request);
@@ -465,9 +465,9 @@ namespace ceo190K {
                         request.A("Prefer","odata.continue-on-error=\"true\"");
                     }
 
-                    string postData = dfv.nU("postdata");
+                    string postData = dfv.GetInput("postdata");
 
-                    string batchId = dfv.nU("batchid");
+                    string batchId = dfv.GetInput("batchid");
                     request.xi("multipart/mixed; boundary=batch_" + batchId);
 
                     SentRequest response = SendRequest(url,postData,request,null,"POST",true,"");
@@ -504,13 +504,13 @@ namespace ceo190K {
                         string error = ResponseErrors.l(content,format,"","", AL.JoinPaths(ODataErrorPaths.r), AL.JoinPaths(ODataErrorPaths.g), null);
 
                         if(!AL.IsNullOrEmpty(error) && continueOnError) {
-                            dfv.Ul("error_message",error);
-                            dfv.qP();
+                            dfv.SetOutput("error_message",error);
+                            dfv.Publish();
                         } else if (!AL.IsNullOrEmpty(error)) {
                             throw new WrappedOperationException(error);
                         } else if (AL.IsNullOrEmpty(content) || content.Equals("\r\n")) {
-                            dfv.Ul("success", "true");
-                            dfv.qP();
+                            dfv.SetOutput("success", "true");
+                            dfv.Publish();
                         } else {
                             reader.Y = true;
                             reader.ac(content);
@@ -519,17 +519,17 @@ namespace ceo190K {
                     }
                 }
                 public void f(string url) {
-                    SetCharset(dfv.nU("charset"));
-                    HttpRequestSettings request = new HttpRequestSettings(dfv.qa());
+                    SetCharset(dfv.GetInput("charset"));
+                    HttpRequestSettings request = new HttpRequestSettings(dfv.Input());
 
-                    string method = dfv.nU("");
+                    string method = dfv.GetInput("");
                     ODataResponseReader reader = new ODataResponseReader(dfv);
 
                     AddVersionHeaders(request);
 
                     url = AL.Replace(url,"&apos;","'");
 
-                    string postData = dfv.nU("postdata");
+                    string postData = dfv.GetInput("postdata");
                     if(AL.IsNullOrEmpty(postData)) {
                         postData = "";
                     }
@@ -542,7 +542,7 @@ namespace ceo190K {
                     SendRequest(url,postData,request,reader,method,false,"");
                 }
                 public void B(string url, string navigation) {
-                    HttpRequestSettings request = new HttpRequestSettings(dfv.qa());
+                    HttpRequestSettings request = new HttpRequestSettings(dfv.Input());
                     if(!url.EndsWith("/")) {
                         url = url + "/";
                     }
@@ -593,8 +593,8 @@ namespace ceo190K {
                     }
                 }
                 public void f(string url, string target, string navigation) {
-                    SetCharset(dfv.nU("charset"));
-                    HttpRequestSettings request = new HttpRequestSettings(dfv.qa());
+                    SetCharset(dfv.GetInput("charset"));
+                    HttpRequestSettings request = new HttpRequestSettings(dfv.Input());
 
                     request.xi("application/xml");
                     string linksUrl = url + "$links/" + navigation;
@@ -603,11 +603,11 @@ namespace ceo190K {
                     }
 
                     string method = "POST";
-                    if(!AL.IsNullOrEmpty(dfv.nU("method"))) {
-                        method = dfv.nU("method");
+                    if(!AL.IsNullOrEmpty(dfv.GetInput("method"))) {
+                        method = dfv.GetInput("method");
                     }
 
-                    dfx = dfv.nU("format").ToLower();
+                    dfx = dfv.GetInput("format").ToLower();
                     string body = "";
                     if(dfx.Contains("json")) {
                         request.xi("application/json");
@@ -627,15 +627,15 @@ namespace ceo190K {
                     SendRequest(linksUrl,body,request,null,method,false,"");
                 }
                 public void m(string url, string target) {
-                    SetCharset(dfv.nU("charset"));
-                    HttpRequestSettings request = new HttpRequestSettings(dfv.qa());
+                    SetCharset(dfv.GetInput("charset"));
+                    HttpRequestSettings request = new HttpRequestSettings(dfv.Input());
 
                     if(!url.EndsWith("/")) {
                         url = url + "/";
                     }
                     string linksUrl = url + "$links/" + target;
                     if(dga >= 4) {
-                        linksUrl = url + dfv.nU("destinationentityset") + "/$ref" + (AL.IsNullOrEmpty(target)?"":"?$id=" + target);
+                        linksUrl = url + dfv.GetInput("destinationentityset") + "/$ref" + (AL.IsNullOrEmpty(target)?"":"?$id=" + target);
                     }
                     request.lM(linksUrl);
                     SendRequest(linksUrl,"",request,null,"DELETE",false,"");
@@ -656,30 +656,30 @@ namespace ceo190K {
 
                     if(mode.Equals("metadata")) {
                         result = url + "$metadata";
-                        if(!AL.IsNullOrEmpty(dfv.nU("customurlparams"))) {
-                            result = result + "?" + dfv.nU("customurlparams");
+                        if(!AL.IsNullOrEmpty(dfv.GetInput("customurlparams"))) {
+                            result = result + "?" + dfv.GetInput("customurlparams");
                         }
                     }else if(mode.Equals("insert")) {
-                        result = url + AL.EscapeUrl(dfv.nU("entityset"));
-                        if(!AL.IsNullOrEmpty(dfv.nU("customurlparams"))) {
-                            result = result + "?" + dfv.nU("customurlparams");
+                        result = url + AL.EscapeUrl(dfv.GetInput("entityset"));
+                        if(!AL.IsNullOrEmpty(dfv.GetInput("customurlparams"))) {
+                            result = result + "?" + dfv.GetInput("customurlparams");
                         }
                     }else if(mode.Equals("search") || mode.Equals("id") || mode.Equals("entityhref")) {
-                        if(!AL.IsNullOrEmpty(dfv.nU("directurl"))) {
-                            return ValidateUrl(dfv.nU("directurl"));
+                        if(!AL.IsNullOrEmpty(dfv.GetInput("directurl"))) {
+                            return ValidateUrl(dfv.GetInput("directurl"));
                         }
                         string query = "";
                         string expand = "";
 
-                        if(!AL.IsNullOrEmpty(dfv.nU("expand"))) {
-                            expand = dfv.nU("expand");
+                        if(!AL.IsNullOrEmpty(dfv.GetInput("expand"))) {
+                            expand = dfv.GetInput("expand");
                             if(expand.StartsWith("Inline")) {
                                 expand = StringHelpers.Substring(expand,6,expand.Length);
                                 expand = AL.Replace(expand,",Inline","");
                             }
                         }
 
-                        string count = dfv.nU("count");
+                        string count = dfv.GetInput("count");
 
                         if(mode.Equals("id")) {
                             query = url + "?";
@@ -687,10 +687,10 @@ namespace ceo190K {
                             if(mode.Equals("entityhref")) {
                                 query = url;
                             }else{
-                                if(AL.IsNullOrEmpty(dfv.nU("entityset"))) {
+                                if(AL.IsNullOrEmpty(dfv.GetInput("entityset"))) {
                                     throw new WrappedOperationException("Either specify a directurl, or enter the entityset and url to the Odata services file.");
                                 }
-                                query = url + AL.EscapeUrl(dfv.nU("entityset"));
+                                query = url + AL.EscapeUrl(dfv.GetInput("entityset"));
                             }
                             if(!AL.IsNullOrEmpty(count) && count.ToLower().Equals("countonly")) {
                                 query = query + "/$count?";
@@ -704,28 +704,28 @@ namespace ceo190K {
                                     query = query + "$inlinecount=allpages&";
                                 }
                             }
-                            if(!AL.IsNullOrEmpty(dfv.nU("apply"))) {
-                                query = query + "$apply=" + dfv.nU("apply") + "&";
+                            if(!AL.IsNullOrEmpty(dfv.GetInput("apply"))) {
+                                query = query + "$apply=" + dfv.GetInput("apply") + "&";
                             }
-                            if(!AL.IsNullOrEmpty(dfv.nU("select"))) {
-                                if(dfv.nU("select").Length < AL.ParseInt(dfv.nU("maxselectlength"),1000)) {
-                                    query = query + "$select=" + AL.EscapeUrl(AL.Replace(dfv.nU("select")," ","")) + "&";
+                            if(!AL.IsNullOrEmpty(dfv.GetInput("select"))) {
+                                if(dfv.GetInput("select").Length < AL.ParseInt(dfv.GetInput("maxselectlength"),1000)) {
+                                    query = query + "$select=" + AL.EscapeUrl(AL.Replace(dfv.GetInput("select")," ","")) + "&";
                                 }
                             }
-                            if(!AL.IsNullOrEmpty(dfv.nU("filter"))) {
-                                query = query + "$filter=" + AL.EscapeUrl(dfv.nU("filter")) + "&";
+                            if(!AL.IsNullOrEmpty(dfv.GetInput("filter"))) {
+                                query = query + "$filter=" + AL.EscapeUrl(dfv.GetInput("filter")) + "&";
                             }
 
-                            if(!AL.IsNullOrEmpty(dfv.nU("orderby")) && !count.ToLower().Equals("countonly")) {
-                                query = query + "$orderby=" + AL.EscapeUrl(dfv.nU("orderby")) + "&";
+                            if(!AL.IsNullOrEmpty(dfv.GetInput("orderby")) && !count.ToLower().Equals("countonly")) {
+                                query = query + "$orderby=" + AL.EscapeUrl(dfv.GetInput("orderby")) + "&";
                             }
 
-                            if(!AL.IsNullOrEmpty(dfv.nU("skip")) && !count.ToLower().Equals("countonly")) {
-                                query = query + "$skip=" + AL.EscapeUrl(AL.Replace(dfv.nU("skip")," ","")) + "&";
+                            if(!AL.IsNullOrEmpty(dfv.GetInput("skip")) && !count.ToLower().Equals("countonly")) {
+                                query = query + "$skip=" + AL.EscapeUrl(AL.Replace(dfv.GetInput("skip")," ","")) + "&";
                             }
 
-                            if(!AL.IsNullOrEmpty(dfv.nU("top")) && !count.ToLower().Equals("countonly")) {
-                                query = query + "$top=" + AL.EscapeUrl(AL.Replace(dfv.nU("top")," ","")) + "&";
+                            if(!AL.IsNullOrEmpty(dfv.GetInput("top")) && !count.ToLower().Equals("countonly")) {
+                                query = query + "$top=" + AL.EscapeUrl(AL.Replace(dfv.GetInput("top")," ","")) + "&";
                             }
                         }
 
@@ -733,20 +733,20 @@ namespace ceo190K {
                             query = query + "$expand=" + AL.EscapeUrl(expand) + "&";
                         }
 
-                        if(!AL.IsNullOrEmpty(dfv.nU("customqueryoptions"))) {
-                            string options = dfv.nU("customqueryoptions");
+                        if(!AL.IsNullOrEmpty(dfv.GetInput("customqueryoptions"))) {
+                            string options = dfv.GetInput("customqueryoptions");
                             if(options.StartsWith("&")) {
                                 options = StringHelpers.Substring(options,1,options.Length - 1);
                             }
                             query = query + options;
                         }
 
-                        if(!AL.IsNullOrEmpty(dfv.nU("customurlparams"))) {
-                            query = query + dfv.nU("customurlparams");
+                        if(!AL.IsNullOrEmpty(dfv.GetInput("customurlparams"))) {
+                            query = query + dfv.GetInput("customurlparams");
                         }
 
-                        if(!AL.IsNullOrEmpty(dfv.nU("skiptoken"))) {
-                            query = query + dfv.nU("skiptoken");
+                        if(!AL.IsNullOrEmpty(dfv.GetInput("skiptoken"))) {
+                            query = query + dfv.GetInput("skiptoken");
                         }
 
                         if(query.EndsWith("&")) {
@@ -759,7 +759,7 @@ namespace ceo190K {
                     return result;
                 }
                 private void AddRequestDigest(HttpRequestSettings request, string url) {
-                    if(AL.ParseBool(dfv.nU("usesponlineauth"), false) && url.IndexOf("/_api/") > -1) {
+                    if(AL.ParseBool(dfv.GetInput("usesponlineauth"), false) && url.IndexOf("/_api/") > -1) {
                         url = StringHelpers.Substring(url,0,url.IndexOf("/_api/") + 6);
                         string originalUrl = request.sz();
                         request.lM(url + "contextinfo");
@@ -780,15 +780,15 @@ namespace ceo190K {
                     HttpExchange http = null;
                     ResponseStreamHandler handler = null;
                     try {
-                        if(!AL.IsNullOrEmpty(dfv.nU("token")) || !AL.IsNullOrEmpty(dfv.nU("oauthaccesstoken"))) {
-                            OperationItem settings = dfv.qJ();
-                            AL.CopyAttributes(dfv.qa(),settings,false);
+                        if(!AL.IsNullOrEmpty(dfv.GetInput("token")) || !AL.IsNullOrEmpty(dfv.GetInput("oauthaccesstoken"))) {
+                            OperationItem settings = dfv.NewItem();
+                            AL.CopyAttributes(dfv.Input(),settings,false);
                             OAuthSigner.I(settings);
                             OAuthRequestSettings oauth = OAuthRequestSettings.jk(settings);
                             oauth.jN(dfv);
                             request.A("Authorization",OAuthSigner.V(oauth,"POST",url));
                             if (method.Equals("GET")) {
-                                bool lowerCase = AL.ParseBool(dfv.nU("UseLowerCaseForBearerToken"), false);
+                                bool lowerCase = AL.ParseBool(dfv.GetInput("UseLowerCaseForBearerToken"), false);
                                 string authorization = OAuthSigner.V(oauth,"GET",url);
                                 if (lowerCase && authorization.StartsWith("Bearer")) {
                                     authorization = "b" + StringHelpers.Substring(authorization,1);
@@ -801,22 +801,22 @@ namespace ceo190K {
                         http.r(body);
 
                         if(reader != null) {
-                            if(AL.ParseBool(dfv.nU("addHeadersToOutput"),false)) {
+                            if(AL.ParseBool(dfv.GetInput("addHeadersToOutput"),false)) {
                                 reader.aO(true);
                                 reader.ae(http);
                                 reader.gz(url);
                             }
-                            handler = new ResponseStreamHandler(reader,http,dfv.nU("requireheader"));
+                            handler = new ResponseStreamHandler(reader,http,dfv.GetInput("requireheader"));
                             handler.x(dfw);
                         }
 
-                        string count = dfv.nU("count");
+                        string count = dfv.GetInput("count");
                         if(!AL.IsNullOrEmpty(count) && count.ToLower().Equals("countonly")) {
                             HttpRequestRunner client = new HttpRequestRunner();
                             result.g = client.T(http,method);
                         }else if(readText) {
                             HttpRequestRunner client = new HttpRequestRunner();
-                            result.F = client.B(http,method,dfv.nU("charset"));
+                            result.F = client.B(http,method,dfv.GetInput("charset"));
                         }else{
                             http.j(method);
                         }
@@ -824,8 +824,8 @@ namespace ceo190K {
                         if(http.W() == 404 && "id".Equals(mode)) { 
                             throw new EntityNotFoundException(AL.ErrorMessage(ex));
                         }
-                        for(int index = 0; index < dfv.ni("keynotfoundmessage"); index++) {
-                            string message = dfv.Un("keynotfoundmessage",index);
+                        for(int index = 0; index < dfv.CountInput("keynotfoundmessage"); index++) {
+                            string message = dfv.GetInputAt("keynotfoundmessage",index);
                             if(!AL.IsNullOrEmpty(message) && AL.Contains(AL.ErrorMessage(ex),message,true)) {
                                 throw new EntityNotFoundException(AL.ErrorMessage(ex));
                             }
@@ -855,23 +855,23 @@ namespace ceo190K {
                 }
                 private string GetLink(OperationContext options) {
                     string link;
-                    if(!AL.IsNullOrEmpty(options.nU("link"))) {
-                        link = options.nU("link");
+                    if(!AL.IsNullOrEmpty(options.GetInput("link"))) {
+                        link = options.GetInput("link");
                     }else{
                         link = "";
                     }
                     return link;
                 }
                 protected internal void A() {
-                    int nameCount = dfv.ni("propertyname");
-                    int valueCount = dfv.ni("propertyvalue");
-                    int typeCount = dfv.ni("propertytype");
+                    int nameCount = dfv.CountInput("propertyname");
+                    int valueCount = dfv.CountInput("propertyvalue");
+                    int typeCount = dfv.CountInput("propertytype");
                     if(!(nameCount != valueCount || valueCount != typeCount)) {
                         for(int index = 0; index < nameCount; index++) {
                             ODataColumn property = new ODataColumn();
-                            string name = dfv.Un("propertyname",index);
-                            string type = dfv.Un("propertytype",index);
-                            property.k = dfv.Un("propertyvalue",index);
+                            string name = dfv.GetInputAt("propertyname",index);
+                            string type = dfv.GetInputAt("propertytype",index);
+                            property.k = dfv.GetInputAt("propertyvalue",index);
                             
                             if(type.IndexOf("#Collection(") == 0) {
                                 property.f = name;
@@ -917,15 +917,15 @@ namespace ceo190K {
                                 }
                             }else if(type.IndexOf("Edm.") != 0 && type.IndexOf("Edm.") > -1) {
                                 if(dfx.Equals("JSON")) {
-                                    property.k = dfv.Un("propertyvalue",index);
+                                    property.k = dfv.GetInputAt("propertyvalue",index);
                                 }
                                 property.f = name;
                                 property.h = StringHelpers.Substring(type,0,type.IndexOf(".Edm."));
                                 property.S = true;
                                 u.Put(property.f,property);
                             }else{
-                                property.f = dfv.Un("propertyname",index);
-                                property.h = dfv.Un("propertytype",index);
+                                property.f = dfv.GetInputAt("propertyname",index);
+                                property.h = dfv.GetInputAt("propertytype",index);
                                 u.Put(property.f,property);
                             }
                         }
@@ -940,7 +940,7 @@ namespace ceo190K {
                     }
                 }
                 private void AddAcceptHeader(HttpRequestSettings request) {
-                    if(AL.ParseBool(dfv.nU("appendAcceptHeader"),true)) {
+                    if(AL.ParseBool(dfv.GetInput("appendAcceptHeader"),true)) {
                         if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
                             request.A("accept","application/atom+xml,application/atomsvc+xml,application/xml");
                         }else if(dfx.Equals("JSON") && dga >= 4) {
@@ -995,8 +995,8 @@ namespace ceo190K {
                     }
                 }
                 protected internal void D(int level, string message) {
-                    if(!AL.IsNullOrEmpty(dfv.nU("logfile")) && !AL.IsNullOrEmpty(dfv.nU("verbosity")) && AL.ParseInt(dfv.nU("verbosity"),1) >= level) {
-                        LogFile.Open(dfv.nU("logfile")).Write(AL.ParseInt(dfv.nU("verbosity"),1),message);
+                    if(!AL.IsNullOrEmpty(dfv.GetInput("logfile")) && !AL.IsNullOrEmpty(dfv.GetInput("verbosity")) && AL.ParseInt(dfv.GetInput("verbosity"),1) >= level) {
+                        LogFile.Open(dfv.GetInput("logfile")).Write(AL.ParseInt(dfv.GetInput("verbosity"),1),message);
                     }
                 }
             }

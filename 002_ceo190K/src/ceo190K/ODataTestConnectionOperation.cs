@@ -14,7 +14,7 @@ namespace ceo190K {
 				w.AddIndexed("header:value", "Fetch");
 			}
 
-			context.ci((IOperation)new ODataServiceDocumentOperation(), w, (IItemSink)this);
+			context.Run((IOperation)new ODataServiceDocumentOperation(), w, (IItemSink)this);
 			check = m;
 			if (!check) {
 				throw ODataErrors.V("Test Connection", "Unrecognized response from the server.", new object[0]);

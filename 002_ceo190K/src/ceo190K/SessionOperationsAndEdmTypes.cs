@@ -5,7 +5,7 @@ using System.Collections;
 namespace ceo190K {
   internal class SessionLoginOperation : SessionOperationBase, IOperation {
     public void R(OperationContext context) {
-      string url = context.nU("url");
+      string url = context.GetInput("url");
       if (url != null) {
         if (!url.EndsWith("/")) {
           url += "/";
@@ -16,7 +16,7 @@ namespace ceo190K {
 
       // The login body is a JSON object built by formatting the three context values. The outer
       // braces are added here, not in the format string.
-      n(context, "{" + AL.Format("\"CompanyDB\": \"{0}\", \"UserName\": \"{1}\", \"Password\": \"{2}\"", new string[] { AL.EscapeJson(context.nU("companydb")), AL.EscapeJson(context.nU("user")), AL.EscapeJson(context.nU("password")) }) + "}", "POST", url, null, false, true);
+      n(context, "{" + AL.Format("\"CompanyDB\": \"{0}\", \"UserName\": \"{1}\", \"Password\": \"{2}\"", new string[] { AL.EscapeJson(context.GetInput("companydb")), AL.EscapeJson(context.GetInput("user")), AL.EscapeJson(context.GetInput("password")) }) + "}", "POST", url, null, false, true);
 
       // Every cookie set by the login call is stored as "key=value" lines joined with CRLF, with
       // no leading separator. The logout and other calls in the same context read them back from
@@ -28,9 +28,9 @@ namespace ceo190K {
         String key = (String) keys.Key();
         cookies.Append(((cookies.Length() > 0) ? "\r\n" : "")).Append(key + "=" + cookieStore.Get(key));
       }
-      context.Ul("cookies", cookies.ToString());
+      context.SetOutput("cookies", cookies.ToString());
 
-      context.qP();
+      context.Publish();
     }
 
     public String c()
@@ -45,7 +45,7 @@ namespace ceo190K {
 namespace ceo190K {
   internal class SessionLogoutOperation : SessionOperationBase, IOperation {
     public void R(OperationContext context) {
-      string url = context.nU("url");
+      string url = context.GetInput("url");
       if (url != null) {
         if (!url.EndsWith("/")) {
           url += "/";

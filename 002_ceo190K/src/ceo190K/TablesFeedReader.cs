@@ -671,7 +671,7 @@ namespace ceo190K {
 				if (!p) {
 					// Values go through AL.DecodeXmlEntities before being stored in the row.
 					value = AL.DecodeXmlEntities(value);
-					dfv.Ul(key, value);
+					dfv.SetOutput(key, value);
 				}
 			} catch (Exception e) {
 				lastError = e;
@@ -689,7 +689,7 @@ namespace ceo190K {
 				bool p = !(lastError == null);
 				if (!p) {
 					value = AL.DecodeXmlEntities(value);
-					dfv.ct(key, value, position);
+					dfv.SetOutputAt(key, value, position);
 				}
 			} catch (Exception e) {
 				lastError = e;
@@ -700,7 +700,7 @@ namespace ceo190K {
 			try {
 				bool p = !(lastError == null);
 				if (!p) {
-					dfv.qP();
+					dfv.Publish();
 				}
 			} catch (Exception e) {
 				lastError = e;

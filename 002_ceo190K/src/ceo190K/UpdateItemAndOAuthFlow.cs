@@ -22,13 +22,13 @@ namespace ceo190K {
                 AL.UsePlatformHttpClient(inputs, null);
                 base.m.xT("UsePlatformHTTPClient=true");
             }
-            string folderName = O.nU("foldername");
-            string itemId = O.nU("itemid");
-            string changeKey = O.nU("itemchangekey");
+            string folderName = O.GetInput("foldername");
+            string itemId = O.GetInput("itemid");
+            string changeKey = O.GetInput("itemchangekey");
             // "Exchange_Online" is sent to the server as the "Exchange2013_SP1" request version.
             // Any other platform value is passed through unchanged.
-            string platform = (O.nU("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : O.nU("platform"));
-            string impersonationHeader = Y(O.nU("ImpersonationUser"), O.nU("ImpersonationType"));
+            string platform = (O.GetInput("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : O.GetInput("platform"));
+            string impersonationHeader = Y(O.GetInput("ImpersonationUser"), O.GetInput("ImpersonationType"));
 
 
             // The placeholders are filled in the order of the arguments at the format call below:
@@ -41,20 +41,20 @@ namespace ceo190K {
                 D(O, folderName);
             }
             string updates;
-            if (AL.ParseBool(O.nU("isAttendeesTable"), false)) {
+            if (AL.ParseBool(O.GetInput("isAttendeesTable"), false)) {
                 // This throws if "totalattendees" is missing or not an integer. A count of 0 sends
                 // an empty attendee list, which replaces the existing attendees with none.
-                int attendeeCount = int.Parse(O.nU("totalattendees"));
+                int attendeeCount = int.Parse(O.GetInput("totalattendees"));
                 // Any table name containing "iona" writes OptionalAttendees. Every other attendee
                 // table writes RequiredAttendees.
-                string attendeeField = (O.nU("tablename").Contains("iona") ? "OptionalAttendees" : "RequiredAttendees");
+                string attendeeField = (O.GetInput("tablename").Contains("iona") ? "OptionalAttendees" : "RequiredAttendees");
                 // The whole attendee list is sent as one SetItemField, so the server replaces the
                 // list rather than merging into it.
                 updates = "            <t:SetItemField>\r\n              <t:FieldURI FieldURI=\"calendar:" + attendeeField + "\" />\r\n              <t:CalendarItem>\r\n                <t:" + attendeeField + ">\r\n";
                 for (int i = 0; i < attendeeCount; i++) {
                     // Names and addresses are concatenated straight into the XML, so they are
                     // escaped here to keep characters such as < and & from breaking the markup.
-                    updates = updates + "                  <t:Attendee>\r\n                    <t:Mailbox>\r\n                      <t:Name>" + System.Security.SecurityElement.Escape(O.Un("name", i)) + "</t:Name>\r\n                      <t:EmailAddress>" + System.Security.SecurityElement.Escape(O.Un("emailaddress", i)) + "</t:EmailAddress>\r\n                    </t:Mailbox>\r\n                  </t:Attendee>\r\n";
+                    updates = updates + "                  <t:Attendee>\r\n                    <t:Mailbox>\r\n                      <t:Name>" + System.Security.SecurityElement.Escape(O.GetInputAt("name", i)) + "</t:Name>\r\n                      <t:EmailAddress>" + System.Security.SecurityElement.Escape(O.GetInputAt("emailaddress", i)) + "</t:EmailAddress>\r\n                    </t:Mailbox>\r\n                  </t:Attendee>\r\n";
                 }
 
                 updates = updates + "                </t:" + attendeeField + ">\r\n              </t:CalendarItem>\r\n            </t:SetItemField>\r\n";
@@ -149,15 +149,15 @@ namespace ceo190K {
             changes.WriteDeclaration(false);
             string elementName = N(tableName);
             var paths = new SimpleList<WrittenField>();
-            for (int i = 0; i < O.ni("fieldname"); i++) {
+            for (int i = 0; i < O.CountInput("fieldname"); i++) {
                 bool merged = false;
                 var path = "";
                 var keyPath = "";
-                string fieldIndex = O.Un("fieldotherindex", i);
-                string fieldXPath = O.Un("fieldotherxpath", i);
-                string fieldUri = O.Un("fieldotheruri", i);
-                string fieldValue = O.Un("fieldvalue", i);
-                string fieldName = O.Un("fieldname", i);
+                string fieldIndex = O.GetInputAt("fieldotherindex", i);
+                string fieldXPath = O.GetInputAt("fieldotherxpath", i);
+                string fieldUri = O.GetInputAt("fieldotheruri", i);
+                string fieldValue = O.GetInputAt("fieldvalue", i);
+                string fieldName = O.GetInputAt("fieldname", i);
                 string changePath = "t:SetItemField[" + i + "]";
                 var isDelete = false;
                 // An empty value becomes a DeleteItemField. Deletes carry only the field URI and
@@ -319,7 +319,7 @@ namespace ceo190K {
         private string BuildUpdateAttributes(string folderName) {
             var attributes = "ConflictResolution=\"AlwaysOverwrite\"";
             string disposition = " MessageDisposition=\"SaveOnly\"";
-            string invitations = (AL.IsNullOrEmpty(O.nU("sendmeetinginvitations")) ? " SendMeetingInvitationsOrCancellations=\"SendToNone\"" : (" SendMeetingInvitationsOrCancellations=\"" + O.nU("sendmeetinginvitations") + "\""));
+            string invitations = (AL.IsNullOrEmpty(O.GetInput("sendmeetinginvitations")) ? " SendMeetingInvitationsOrCancellations=\"SendToNone\"" : (" SendMeetingInvitationsOrCancellations=\"" + O.GetInput("sendmeetinginvitations") + "\""));
             if (AL.EqualsIgnoreCase(folderName, "calendar") || folderName.ToLower().Contains("attendees")) {
                 attributes += invitations;
             } else if (!AL.EqualsIgnoreCase(folderName, "contacts") && !AL.EqualsIgnoreCase(folderName, "tasks")) {
@@ -573,7 +573,7 @@ namespace ceo190K {
         /// </summary>
         protected internal virtual void Fn(OperationContext inputs, OperationItem outputs)
         {
-            IDataConnection connection = (IDataConnection)inputs.nn("connection");
+            IDataConnection connection = (IDataConnection)inputs.GetObject("connection");
             if (!AL.IsNullOrEmpty(connection.GetConnectionProperty("OAuthVersion")))
             {
                 O = connection.GetConnectionProperty("OAuthVersion");
@@ -618,7 +618,7 @@ namespace ceo190K {
             outputs.SetAttribute("OAuthAccessTokenUrl", m);
             outputs.SetAttribute("callbackurl", Q);
             outputs.SetAttribute("oauthversion", O);
-            OAuthClientCredentials.z((IDataConnection)inputs.nn("connection"), outputs, d, c, w);
+            OAuthClientCredentials.z((IDataConnection)inputs.GetObject("connection"), outputs, d, c, w);
             // The client id and secret are read back after OAuthClientCredentials.z has filled them into the outputs.
             P = outputs.GetAttribute("client_id");
             j = outputs.GetAttribute("client_secret");
@@ -633,9 +633,9 @@ namespace ceo190K {
         {
             Fn(inputs, outputs);
             Fl(inputs, outputs);
-            if (!AL.IsNullOrEmpty(inputs.nU("granttype")))
+            if (!AL.IsNullOrEmpty(inputs.GetInput("granttype")))
             {
-                F = inputs.nU("granttype");
+                F = inputs.GetInput("granttype");
             }
 
             outputs.SetAttribute("granttype", F);
@@ -662,9 +662,9 @@ namespace ceo190K {
                 throw OAuthErrors.E("GetOAuthAccessToken", "The OAuthClientId and OAuthClientSecret values must be specified.");
             }
 
-            if (!AL.IsNullOrEmpty(inputs.nU("authmode")))
+            if (!AL.IsNullOrEmpty(inputs.GetInput("authmode")))
             {
-                string authMode = inputs.nU("authmode");
+                string authMode = inputs.GetInput("authmode");
                 // Any auth mode other than "web" (case-insensitive) is sent as "App".
                 if (authMode.ToLower().Equals("web"))
                 {
@@ -676,32 +676,32 @@ namespace ceo190K {
                 }
             }
 
-            if (!AL.IsNullOrEmpty(inputs.nU("Verifier")))
+            if (!AL.IsNullOrEmpty(inputs.GetInput("Verifier")))
             {
-                outputs.SetAttribute("verifier", inputs.nU("Verifier"));
+                outputs.SetAttribute("verifier", inputs.GetInput("Verifier"));
             }
 
-            if (!AL.IsNullOrEmpty(inputs.nU("AuthToken")))
+            if (!AL.IsNullOrEmpty(inputs.GetInput("AuthToken")))
             {
-                outputs.SetAttribute("AuthToken", inputs.nU("AuthToken"));
+                outputs.SetAttribute("AuthToken", inputs.GetInput("AuthToken"));
             }
 
-            if (!AL.IsNullOrEmpty(inputs.nU("AuthSecret")))
+            if (!AL.IsNullOrEmpty(inputs.GetInput("AuthSecret")))
             {
-                outputs.SetAttribute("AuthSecret", inputs.nU("AuthSecret"));
+                outputs.SetAttribute("AuthSecret", inputs.GetInput("AuthSecret"));
             }
 
-            if (!AL.IsNullOrEmpty(inputs.nU("CallbackUrl")))
+            if (!AL.IsNullOrEmpty(inputs.GetInput("CallbackUrl")))
             {
-                outputs.SetAttribute("CallbackUrl", inputs.nU("CallbackUrl"));
+                outputs.SetAttribute("CallbackUrl", inputs.GetInput("CallbackUrl"));
             }
 
-            if (!AL.IsNullOrEmpty(inputs.nU("State")))
+            if (!AL.IsNullOrEmpty(inputs.GetInput("State")))
             {
-                outputs.SetAttribute("State", inputs.nU("State"));
+                outputs.SetAttribute("State", inputs.GetInput("State"));
             }
 
-            inputs.Ud(authorizer, outputs);
+            inputs.RunAndPublish(authorizer, outputs);
         }
     }
 
@@ -771,7 +771,7 @@ namespace ceo190K {
 
         protected internal override void Fn(OperationContext inputs, OperationItem outputs)
         {
-            IDataConnection connection = (IDataConnection)inputs.nn("connection");
+            IDataConnection connection = (IDataConnection)inputs.GetObject("connection");
             if (!AL.IsNullOrEmpty(connection.GetConnectionProperty("AzureADResource")))
             {
                 a = connection.GetConnectionProperty("AzureADResource");

@@ -66,17 +66,17 @@ namespace ceo190K
 			// depends on the request attributes.
 			B(_oRequest, true);
 
-			string sOperation = _oRequest.nU("operationname");
+			string sOperation = _oRequest.GetInput("operationname");
 
 			ConfigureOperation(sOperation);
 
-			r.SetAttribute("url", _oRequest.nU("server"));
+			r.SetAttribute("url", _oRequest.GetInput("server"));
 
 			// Rows from an earlier call are cleared so one handler instance does not return stale
 			// results.
 			e.Clear();
 
-			req.ci(GetOperation(sOperation), r, this);
+			req.Run(GetOperation(sOperation), r, this);
 		}
 
 		// Configures all inputs for the Exchange request.
@@ -87,12 +87,12 @@ namespace ceo190K
 			// move items go out with the common inputs alone.
 			if (sOperation.Equals("ewsCreateFolder"))
 			{
-				OperationItem oHelper = _oRequest.qJ();
+				OperationItem oHelper = _oRequest.NewItem();
 				oHelper.SetAttribute("query:table", base.c);
 				oHelper.SetAttribute("connectionobject", y.GetConnectionProperty("connectionobject"));
 				ColumnInfo[] colInfo = djh.A();
 
-				r.SetAttribute("url", _oRequest.nU("server"));
+				r.SetAttribute("url", _oRequest.GetInput("server"));
 				r.SetAttribute("foldername", base.c);
 
 				string sUpdates = U.p();
@@ -128,15 +128,15 @@ namespace ceo190K
 			}
 			else if (sOperation.Equals("ewsUpdateFolder"))
 			{
-				OperationItem oHelper = _oRequest.qJ();
+				OperationItem oHelper = _oRequest.NewItem();
 				oHelper.SetAttribute("query:table", base.c);
 				oHelper.SetAttribute("connectionobject", y.GetConnectionProperty("connectionobject"));
 				ColumnInfo[] colInfo = djh.A();
 
 				// The required values for updating an Exchange folder
-				r.SetAttribute("url", _oRequest.nU("server"));
+				r.SetAttribute("url", _oRequest.GetInput("server"));
 				r.SetAttribute("foldername", base.c.ToLower());
-				string folderId = _oRequest.nU("FolderId");
+				string folderId = _oRequest.GetInput("FolderId");
 				r.SetAttribute("folderid", folderId);
 				// A change key given in the statement wins; otherwise the current one is looked up
 				// so the update can still be sent.
@@ -176,27 +176,27 @@ namespace ceo190K
 			else if (sOperation.Equals("ewsDeleteFolder"))
 			{
 				// The required values for deleting a folder
-				r.SetAttribute("url", _oRequest.nU("server"));
+				r.SetAttribute("url", _oRequest.GetInput("server"));
 				r.SetAttribute("foldername", base.c.ToLower());
 				r.SetAttribute("parentfoldername", U.G());
-				r.SetAttribute("folderid", _oRequest.nU("FolderId"));
+				r.SetAttribute("folderid", _oRequest.GetInput("FolderId"));
 				string folderchangekey = U.Go();
 				if (AL.IsNullOrEmpty(folderchangekey))
 				{
-					folderchangekey = GetFolderChangeKey(base.c, _oRequest.nU("FolderId"));
+					folderchangekey = GetFolderChangeKey(base.c, _oRequest.GetInput("FolderId"));
 				}
 				r.SetAttribute("folderchangekey", folderchangekey);
 			}
 			else if (sOperation.Equals("ewsGetUserOofSettings"))
 			{
-				r.SetAttribute("OofUser", _oRequest.nU("User"));
-				r.SetAttribute("ImpersonationUser", _oRequest.nU("ImpersonationUser"));
+				r.SetAttribute("OofUser", _oRequest.GetInput("User"));
+				r.SetAttribute("ImpersonationUser", _oRequest.GetInput("ImpersonationUser"));
 			}
 			else if (sOperation.Equals("ewsGetAttachment"))
 			{
-				r.SetAttribute("AttachmentIds", _oRequest.nU("AttachmentIds"));
-				r.SetAttribute("IncludeMimeContent", _oRequest.nU("IncludeMimeContent"));
-				r.SetAttribute("BodyType", _oRequest.nU("BodyType"));
+				r.SetAttribute("AttachmentIds", _oRequest.GetInput("AttachmentIds"));
+				r.SetAttribute("IncludeMimeContent", _oRequest.GetInput("IncludeMimeContent"));
+				r.SetAttribute("BodyType", _oRequest.GetInput("BodyType"));
 			}
             
 		}
@@ -228,12 +228,12 @@ namespace ceo190K
 				key = vals[i];
 				if (AL.IsNullOrEmpty(oOutput.GetAttribute(key)) == false)
 				{
-					_oRequest.Ul(StringHelpers.Substring(key, 4), oOutput.GetAttribute(key));
+					_oRequest.SetOutput(StringHelpers.Substring(key, 4), oOutput.GetAttribute(key));
 				}
 			}
 			
 			// The request is completed only after every output has been copied to it.
-			_oRequest.qP();
+			_oRequest.Publish();
 		}
            
 
@@ -275,15 +275,15 @@ namespace ceo190K
 				}
 			}
 			
-			OperationItem oHelper = _oRequest.qJ();
+			OperationItem oHelper = _oRequest.NewItem();
             oHelper.SetAttribute("query:table", base.c);
             oHelper.SetAttribute("connectionobject", y.GetConnectionProperty("connectionobject"));
-			r.SetAttribute("url", _oRequest.nU("server"));
+			r.SetAttribute("url", _oRequest.GetInput("server"));
 			// The attendee tables hold calendar items; GetItem and UpdateItem tell required from
 			// optional attendees by the table name.
 			r.SetAttribute("foldername", "calendar");
 			r.SetAttribute("tablename", base.c);
-			r.SetAttribute("itemid", _oRequest.nU("ItemId"));
+			r.SetAttribute("itemid", _oRequest.GetInput("ItemId"));
 			r.SetAttribute("isAttendeesTable", "true");
 
 			// The current attendee list is read first so that the write sends the full list,
@@ -344,14 +344,14 @@ namespace ceo190K
 				r.ReplaceAttribute("emailaddress#" + (i + 1), _aAttendees.Get(i).GetEmailAddress());
 			}
 
-            _oRequest.ci(new UpdateItemOperation(), r, this);
+            _oRequest.Run(new UpdateItemOperation(), r, this);
 		}
 
         public void Ut(OperationItem result)
 		{
-			_oRequest.Ul("@affectedrows", "1");
+			_oRequest.SetOutput("@affectedrows", "1");
 
-			_oRequest.qP();
+			_oRequest.Publish();
 		}
 
 		//Gets a list of current attendees using the API's Get method
@@ -361,10 +361,10 @@ namespace ceo190K
 			string attendeeType = StringHelpers.EqualsIgnoreCase(base.c, "Calendar_RequiredAttendees") ? "RequiredAttendees" : "OptionalAttendees";
 			SimpleList<ctAttendee> l = new SimpleList<ctAttendee>();
             // Grab all current attendees... a little convoluted, but if we're updating something else and not the attendees, we need to know which were there before
-            OperationItem oHelper = _oRequest.qJ();
+            OperationItem oHelper = _oRequest.NewItem();
             GetItemOperation op = new GetItemOperation();
 			AL.CopyAttributes(oHelper, r, false);
-			OperationItem[] resInfoSet = _oRequest.Ug(op, r);
+			OperationItem[] resInfoSet = _oRequest.RunAndCollect(op, r);
 			string response = resInfoSet[0].GetAttribute("response");
 			XmlItemReader p = new XmlItemReader(_oRequest);
 			// The same XPath marks both the rows and the source, so each Mailbox element becomes

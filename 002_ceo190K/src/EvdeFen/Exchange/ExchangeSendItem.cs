@@ -32,17 +32,17 @@ namespace ceo190K {
 
       // Exchange_Online is sent as Exchange2013_SP1 because the RequestServerVersion header needs
       // a schema version; any other platform value is passed through as given.
-      string exchangeVersion = mirorel.nU("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : mirorel.nU("platform");
+      string exchangeVersion = mirorel.GetInput("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : mirorel.GetInput("platform");
 
-      string impersonation = Y(mirorel.nU("ImpersonationUser"), mirorel.nU("ImpersonationType"));
+      string impersonation = Y(mirorel.GetInput("ImpersonationUser"), mirorel.GetInput("ImpersonationType"));
 
       // Saving defaults to true when the input is absent, so callers must pass false to send
       // without keeping a copy.
-      bool saveItemToFolder = AL.ParseBool(mirorel.nU("saveItemToFolder"), true);
+      bool saveItemToFolder = AL.ParseBool(mirorel.GetInput("saveItemToFolder"), true);
       string savedItemFolder = "";
       if (saveItemToFolder) {
         // An empty folder input falls back to SentItems.
-        string folder = AL.DefaultIfEmpty(mirorel.nU("saveditemfolder"), "SentItems");
+        string folder = AL.DefaultIfEmpty(mirorel.GetInput("saveditemfolder"), "SentItems");
         string checkFolder = folder.ToLower();
 
         // The three lookups accept the name whole, as the last entry or as the first entry, so
@@ -58,11 +58,11 @@ namespace ceo190K {
         }
         // With saving off this stays empty, so the SavedItemFolderId element is left out of the
         // request.
-        savedItemFolder = string.Format(SAVED_ITEM_FOLDER, C(folder, isWellKnownFolder, mirorel.nU("platform")));
+        savedItemFolder = string.Format(SAVED_ITEM_FOLDER, C(folder, isWellKnownFolder, mirorel.GetInput("platform")));
       }
 
-      string itemId = mirorel.nU("itemid");
-      string itemChangeKey = mirorel.nU("itemchangekey");
+      string itemId = mirorel.GetInput("itemid");
+      string itemChangeKey = mirorel.GetInput("itemchangekey");
 
       HttpExchange xtw = new HttpExchange(m);
       // Version, item id and change key are escaped because they go inside XML attributes; the

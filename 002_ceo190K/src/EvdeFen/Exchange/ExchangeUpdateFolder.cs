@@ -25,15 +25,15 @@ namespace ceo190K {
         m.xT("UsePlatformHTTPClient=true");
       }
 
-      string folderName = mirorel.nU("foldername");
-      string parentFolderName = mirorel.nU("parentfoldername");
-      string folderId = mirorel.nU("folderid");
-      string folderChangeKey = mirorel.nU("folderchangekey");
+      string folderName = mirorel.GetInput("foldername");
+      string parentFolderName = mirorel.GetInput("parentfoldername");
+      string folderId = mirorel.GetInput("folderid");
+      string folderChangeKey = mirorel.GetInput("folderchangekey");
       // Exchange_Online is sent as Exchange2013_SP1; any other platform value is passed through as
       // given.
-      string exchangeVersion = mirorel.nU("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : mirorel.nU("platform");
+      string exchangeVersion = mirorel.GetInput("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : mirorel.GetInput("platform");
 
-      string impersonation = Y(mirorel.nU("ImpersonationUser"), mirorel.nU("ImpersonationType"));
+      string impersonation = Y(mirorel.GetInput("ImpersonationUser"), mirorel.GetInput("ImpersonationType"));
 
       string updateFields = GenerateUpdateFields(folderName);
       string conflictResolution = ConflictResolution(folderName);
@@ -123,15 +123,15 @@ namespace ceo190K {
       int x = 0;
       // The loop stops at the number of fieldname entries, so other field inputs at higher
       // positions are never read.
-      while (x < O.ni("fieldname")) {
+      while (x < O.CountInput("fieldname")) {
         string updateField = "t:SetFolderField[" + x + "]";
         string urifield = "";
         string keyattr = "";
-        string fieldIndex = O.Un("fieldotherindex", x);
-        string fieldXpath = O.Un("fieldotherxpath", x);
-        string fieldUri = O.Un("fieldotheruri", x);
-        string fieldValue = O.Un("fieldvalue", x);
-        string fieldName = O.Un("fieldname", x);
+        string fieldIndex = O.GetInputAt("fieldotherindex", x);
+        string fieldXpath = O.GetInputAt("fieldotherxpath", x);
+        string fieldUri = O.GetInputAt("fieldotheruri", x);
+        string fieldValue = O.GetInputAt("fieldvalue", x);
+        string fieldName = O.GetInputAt("fieldname", x);
 
         // Recurrence_Type and Recurrence_Duration are skipped; this is a substring test, so any
         // name that is part of that text, such as "Type" or an empty name, is skipped too.

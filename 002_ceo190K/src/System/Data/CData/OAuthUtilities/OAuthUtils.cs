@@ -75,8 +75,8 @@ namespace System.Data.CData.OAuthUtilities {
 			JSObj = new JsonTree();
 			XMLObjHandler = new XmlEventReader();
 			if(aConnection != null) {
-				m_Config = aConnection.qJ();
-				AL.CopyAttributes(aConnection.qa(), m_Config, false);
+				m_Config = aConnection.NewItem();
+				AL.CopyAttributes(aConnection.Input(), m_Config, false);
 			}
 			InitializeOAuth();
 		}
