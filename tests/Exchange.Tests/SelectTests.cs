@@ -57,7 +57,7 @@ namespace Exchange.Tests {
 			OperationContext context = new OperationContext(input);
 			context.Put("connection", connection);
 			context.Put("query", sql == null ? null : SqlParser.Parse(sql));
-			procedure.R(context);
+			procedure.Run(context);
 			return context.Published();
 		}
 

@@ -101,7 +101,7 @@ namespace ceo190K {
 			OperationContext context = new OperationContext(input);
 			context.Put("connection", this);
 			context.Put("query", query);
-			procedure.R(context);
+			procedure.Run(context);
 			OperationItem[] rows = context.Published();
 			if (query != null && query.GetStatement() != null && (query.GetStatementType() == StatementType.INSERT
 				|| query.GetStatementType() == StatementType.UPDATE || query.GetStatementType() == StatementType.DELETE)) {

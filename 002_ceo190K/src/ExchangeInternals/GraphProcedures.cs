@@ -23,7 +23,7 @@ namespace ceo190K {
 	/// JSON rows.
 	/// </summary>
 	internal class GraphSearchProcedure : ODataQueryHandler, IOperation {
-		public new void R(OperationContext h) {
+		public new void Run(OperationContext h) {
 			L(h);
 			GraphQueryTranslator translator = new GraphQueryTranslator();
 			translator.u(h);
@@ -47,7 +47,7 @@ namespace ceo190K {
 		protected internal GraphQueryTranslator t;
 		protected internal string table;
 
-		public void R(OperationContext h) {
+		public void Run(OperationContext h) {
 			L(h);
 			t = new GraphQueryTranslator();
 			t.u(h);
@@ -82,7 +82,7 @@ namespace ceo190K {
 			}
 		}
 
-		public void Ut(OperationItem row) {
+		public void Receive(OperationItem row) {
 			OperationItem output = dcy.Output();
 			if (row.ne()) {
 				output.nv(true);
@@ -137,7 +137,7 @@ namespace ceo190K {
 			new string[] { "Calendars", "calendar" }, new string[] { "CalendarGroups", "calendarGroup" }, new string[] { "Events", "event" },
 			new string[] { "Groups", "group" }, new string[] { "MailFolders", "mailFolder" }, new string[] { "Messages", "message" }, new string[] { "Users", "user" } };
 
-		public void R(OperationContext output) {
+		public void Run(OperationContext output) {
 			string root = GraphHelpers.V((ExchangeDataConnection)output.GetObject("connection"));
 			foreach (string[] table in tables) {
 				GraphListViewsProcedure.i(output, table[0], root + table[0].ToLower(), "EntitySet", table[1], null, null);
@@ -151,7 +151,7 @@ namespace ceo190K {
 
 	/// <summary>LISTCOLUMNS: the columns of a Graph table or view, built from the service's $metadata for its entity type.</summary>
 	internal class GraphListColumnsProcedure : ODataMetadataBuilder, IOperation {
-		public new void R(OperationContext context) {
+		public new void Run(OperationContext context) {
 			L(context);
 			string table = context.GetInput("tablename");
 			TableInfo info = QueryHelpers.FindTable(context, table, true);
@@ -164,7 +164,7 @@ namespace ceo190K {
 
 	/// <summary>GETOAUTHACCESSTOKEN: the Azure AD token for Graph.</summary>
 	internal class GraphGetOAuthAccessTokenProcedure : IOperation {
-		public void R(OperationContext context) {
+		public void Run(OperationContext context) {
 			OperationItem outputs = Outputs(context);
 			new AzureADOAuthFlow("https://graph.microsoft.com/", outputs).L(context, outputs);
 		}
@@ -185,7 +185,7 @@ namespace ceo190K {
 
 	/// <summary>GETOAUTHAUTHORIZATIONURL: the Azure AD sign-in URL for Graph.</summary>
 	internal class GraphGetOAuthAuthorizationUrlProcedure : IOperation {
-		public void R(OperationContext context) {
+		public void Run(OperationContext context) {
 			OperationItem outputs = GraphGetOAuthAccessTokenProcedure.Outputs(context);
 			new AzureADOAuthFlow("https://graph.microsoft.com/", outputs).r(context, outputs);
 		}
@@ -197,7 +197,7 @@ namespace ceo190K {
 
 	/// <summary>GETADMINOAUTHAUTHORIZATIONURL: the Azure AD admin consent for Graph.</summary>
 	internal class GraphGetAdminOAuthAuthorizationUrlProcedure : IOperation {
-		public void R(OperationContext context) {
+		public void Run(OperationContext context) {
 			OperationItem outputs = GraphGetOAuthAccessTokenProcedure.Outputs(context);
 			new AzureADOAuthFlow("https://graph.microsoft.com/", outputs).Q(context, outputs);
 		}

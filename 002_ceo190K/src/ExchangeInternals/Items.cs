@@ -116,15 +116,15 @@ namespace ceo190K {
 		}
 	}
 
-	/// <summary>An operation: R runs it on a context, c describes its inputs and outputs.</summary>
+	/// <summary>An operation: Run runs it on a context, c describes its inputs and outputs.</summary>
 	internal interface IOperation {
-		void R(OperationContext context);
+		void Run(OperationContext context);
 		string c();
 	}
 
 	/// <summary>Receives each item an operation publishes.</summary>
 	internal interface IItemSink {
-		void Ut(OperationItem item);
+		void Receive(OperationItem item);
 	}
 
 	/// <summary>
@@ -196,7 +196,7 @@ namespace ceo190K {
 			OperationItem item = current;
 			current = new PublishedItem();
 			if (sink != null) {
-				sink.Ut(item);
+				sink.Receive(item);
 			}
 			else {
 				published.Add(item);
@@ -215,7 +215,7 @@ namespace ceo190K {
 			return published.ToArray();
 		}
 		public void Run(IOperation operation, OperationItem operationInput, IItemSink operationSink) {
-			operation.R(Child(operationInput, operationSink));
+			operation.Run(Child(operationInput, operationSink));
 		}
 		/// <summary>Runs an operation on the given input; the items it publishes are published here.</summary>
 		public void RunAndPublish(IOperation operation, OperationItem operationInput) {
@@ -228,7 +228,7 @@ namespace ceo190K {
 		}
 		public OperationItem[] RunAndCollect(IOperation operation, OperationItem operationInput) {
 			OperationContext child = Child(operationInput, null);
-			operation.R(child);
+			operation.Run(child);
 			return child.Published();
 		}
 	}

@@ -35,7 +35,7 @@ namespace ceo190K {
 	/// callbackurl, oauthparam:* such as scope or resource, State) and publishes it as URL.
 	/// </summary>
 	internal class OAuthAuthorizationUrlOperation : IOperation {
-		public void R(OperationContext context) {
+		public void Run(OperationContext context) {
 			OperationItem input = context.Input();
 			string url = input.GetAttribute("OAuthAuthorizationUrl");
 			if (AL.IsNullOrEmpty(url)) {
@@ -74,7 +74,7 @@ namespace ceo190K {
 	/// ExpiresIn from the JSON answer.
 	/// </summary>
 	internal class OAuthAccessTokenOperation : IOperation {
-		public void R(OperationContext context) {
+		public void Run(OperationContext context) {
 			OperationItem input = context.Input();
 			string grant = AL.DefaultIfEmpty(input.GetAttribute("granttype"), "CODE").ToUpperInvariant();
 			StringBuilder body = new StringBuilder();

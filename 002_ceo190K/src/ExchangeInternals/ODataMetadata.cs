@@ -123,7 +123,7 @@ namespace ceo190K {
 
 	/// <summary>Reads an entity set, entity or navigation of an OData service (GET) and publishes its rows.</summary>
 	internal class ODataGetOperation : ODataOperationBase, IOperation {
-		public void R(OperationContext context) {
+		public void Run(OperationContext context) {
 			this.C = new ODataService(context);
 			this.H(context);
 			this.C.m(context.GetInput("url"), AL.DefaultIfEmpty(context.GetInput("urltype"), "direct"), context.GetInput("method"));
@@ -181,7 +181,7 @@ namespace ceo190K {
 				grant.ReplaceAttribute("client_id", input.GetAttribute("OAuthClientId"));
 				grant.ReplaceAttribute("client_secret", input.GetAttribute("OAuthClientSecret"));
 				OperationContext context = new OperationContext(grant);
-				new OAuthAccessTokenOperation().R(context);
+				new OAuthAccessTokenOperation().Run(context);
 				OperationItem[] token = context.Published();
 				if (token.Length > 0) {
 					input.ReplaceAttribute("oauthaccesstoken", token[0].GetAttribute("OAuthAccessToken"));

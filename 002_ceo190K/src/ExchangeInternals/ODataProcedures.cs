@@ -14,7 +14,7 @@ namespace ceo190K {
 		internal bool allowResourceUrl = false;
 		internal string contentType = "";
 
-		public void R(OperationContext context) {
+		public void Run(OperationContext context) {
 			L(context);
 			K(context);
 		}
@@ -39,7 +39,7 @@ namespace ceo190K {
 			return "<mirorel:info desc='Lists the entities in OData.'><input name='*' desc='There may be several inputs.' /><output name='TableName' desc='The name of the item.' /><output name='other:TableHref' desc='The URL to the item.' /><output name='other:TableKind' desc='The kind of item.' /></mirorel:info>";
 		}
 
-		public virtual void Ut(OperationItem row) {
+		public virtual void Receive(OperationItem row) {
 			string dataFormat = ddd.GetConnectionProperty("DataFormat");
 			if (AL.IsNullOrEmpty(contentType) && !AL.IsNullOrEmpty(row.GetAttribute("contenttype")) && (AL.IsNullOrEmpty(dataFormat) || AL.EqualsIgnoreCase(dataFormat, "AUTO"))) {
 				contentType = row.GetAttribute("contenttype");

@@ -9,7 +9,7 @@ namespace ceo190K {
 	internal class ExchangeInsertProcedure : ExchangeProcedureBase, IOperation, IItemSink {
 		private OperationContext context;
 
-		public void R(OperationContext connection) {
+		public void Run(OperationContext connection) {
 			context = connection;
 			B(context, true);
 			r.SetAttribute("url", context.GetInput("server"));
@@ -51,7 +51,7 @@ namespace ceo190K {
 			return info.ToString();
 		}
 
-		public void Ut(OperationItem result) {
+		public void Receive(OperationItem result) {
 			if (!AL.IsNullOrEmpty(result.GetAttribute("ItemId"))) context.SetOutput("ItemId", result.GetAttribute("ItemId"));
 			if (!AL.IsNullOrEmpty(result.GetAttribute("ChangeKey"))) context.SetOutput("ChangeKey", result.GetAttribute("ChangeKey"));
 			context.SetOutput("@affectedrows", "1");
@@ -66,7 +66,7 @@ namespace ceo190K {
 	internal class ExchangeDeleteProcedure : ExchangeProcedureBase, IOperation, IItemSink {
 		private OperationContext context;
 
-		public void R(OperationContext connection) {
+		public void Run(OperationContext connection) {
 			context = connection;
 			B(context, true);
 			r.SetAttribute("url", context.GetInput("server"));
@@ -96,7 +96,7 @@ namespace ceo190K {
 			return info.ToString();
 		}
 
-		public void Ut(OperationItem result) {
+		public void Receive(OperationItem result) {
 			context.SetOutput("@affectedrows", "1");
 			context.Publish();
 		}

@@ -2,7 +2,7 @@ using System;
 
 namespace ceo190K {
 	internal class CreateFolderOperation : EwsOperationBase, IOperation {
-		public void R( OperationContext input ) {
+		public void Run( OperationContext input ) {
 			O = input;
 			XmlItemReader output = new XmlItemReader( O );
 			OrderedNameMap mappings = new OrderedNameMap();
@@ -204,7 +204,7 @@ namespace ceo190K {
 	}
 
 	internal class CreateItemOperation : EwsOperationBase, IOperation {
-		public void R( OperationContext input ) {
+		public void Run( OperationContext input ) {
 			O = input;
 			XmlItemReader output = new XmlItemReader( O );
 			OrderedNameMap mappings = new OrderedNameMap();
@@ -471,7 +471,7 @@ namespace ceo190K {
 	}
 
 	internal class DeleteFolderOperation : EwsOperationBase, IOperation {
-		public void R( OperationContext input ) {
+		public void Run( OperationContext input ) {
 			O = input;
 			XmlItemReader output = new XmlItemReader( input );
 			output.o( "ews" );

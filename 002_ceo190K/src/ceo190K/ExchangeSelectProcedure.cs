@@ -48,7 +48,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
   /// paging values on r, and then runs the operation or returns early when nothing is left to
   /// fetch.
   /// </summary>
-  public void R(OperationContext connection){
+  public void Run(OperationContext connection){
 	  context=connection;
     B(connection,true);
     
@@ -302,7 +302,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 		  }//otherwise use the provided itemid
 		}
 		
-    // Old rows are cleared here, because Ut appends every response to e during the call below.
+    // Old rows are cleared here, because Receive appends every response to e during the call below.
     e.Clear();
 		bool calendarview_support=false;
     //a specific item is specified - do the operation directly here
@@ -423,7 +423,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
         rowIndex++;
         
         if(includeContent){
-          // The page number is incremented here, so the next R() call starts at the following
+          // The page number is incremented here, so the next Run() call starts at the following
           // 250-row block.
           context.SetOutput("rows@next",totalItemsInView+"|"+rowIndex+"|"+includesLastItemInRange+"|"+(page+1));//ensure the operation is present, and the next item is to search another folder
         }
@@ -560,7 +560,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
       return response.Q(name);
     }else{
       // The column is found through xpathIndex and then columnNames, so the key must match one
-      // that was registered in R().
+      // that was registered in Run().
       return (string)columnNames.Get(xpathIndex.Get(key));
     }
   
@@ -630,7 +630,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     return description;
   }
 
-  public void Ut(OperationItem result){
+  public void Receive(OperationItem result){
     ItemView response=((PublishedItem)result).D();//we need to serialise to a reponses object
     // A Folders query with no ews elements is not added as a row. Every other response is always
     // kept.

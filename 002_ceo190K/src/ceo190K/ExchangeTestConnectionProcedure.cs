@@ -6,7 +6,7 @@ namespace ceo190K{
 /// into the get views provider to format the results for uswith the schema
 /// </summary>
 internal class ExchangeTestConnectionProcedure:ExchangeProcedureBase, IOperation,IItemSink{
-  public void R(OperationContext connection){
+  public void Run(OperationContext connection){
     w=connection;
     B(connection,false);
     
@@ -30,7 +30,7 @@ internal class ExchangeTestConnectionProcedure:ExchangeProcedureBase, IOperation
     return info;
   }
 
-  public void Ut(OperationItem result){
+  public void Receive(OperationItem result){
   }
   
 }

@@ -8,7 +8,7 @@ namespace ceo190K{
 internal class ExchangeUpdateProcedure:ExchangeProcedureBase, IOperation,IItemSink{
   private OperationContext context;
 
-  public void R(OperationContext connection){
+  public void Run(OperationContext connection){
     context=connection;
     B(context,true);
 		OperationItem referenceSchema=context.NewItem();
@@ -72,7 +72,7 @@ internal class ExchangeUpdateProcedure:ExchangeProcedureBase, IOperation,IItemSi
     return description;
   }
 
-  public void Ut(OperationItem result){
+  public void Receive(OperationItem result){
     if (!AL.IsNullOrEmpty(result.GetAttribute("ResponseCode"))) context.SetOutput(("ResponseCode"), result.GetAttribute("ResponseCode"));
     if (!AL.IsNullOrEmpty(result.GetAttribute("MessageText"))) context.SetOutput(("MessageText"), result.GetAttribute("MessageText"));
     if (!AL.IsNullOrEmpty(result.GetAttribute("ItemId"))) context.SetOutput(("ItemId"), result.GetAttribute("ItemId"));

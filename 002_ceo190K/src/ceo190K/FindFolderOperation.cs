@@ -1,6 +1,6 @@
 namespace ceo190K {
     internal class FindFolderOperation : EwsOperationBase, IOperation {
-        public void R(OperationContext context) {
+        public void Run(OperationContext context) {
             O = context;
             XmlItemReader parser = new XmlItemReader(context);
             parser.o("ews");

@@ -9,7 +9,7 @@ namespace ceo190K  {
 	/// indexed page of items or a calendar date range.
 	/// </summary>
 	internal class FindItemOperation : EwsOperationBase, IOperation {
-		public void R(OperationContext input) {
+		public void Run(OperationContext input) {
 			O = input;
 			XmlItemReader parser = new XmlItemReader(O);
 			OrderedNameMap mappings = new OrderedNameMap();

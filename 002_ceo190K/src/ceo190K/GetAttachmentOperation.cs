@@ -7,7 +7,7 @@ namespace ceo190K  {
 	/// AttachmentFolder.
 	/// </summary>
 	internal class GetAttachmentOperation : EwsOperationBase, IOperation {
-		public void R(OperationContext input) {
+		public void Run(OperationContext input) {
 			O = input;
 			XmlItemReader parser = new XmlItemReader(input);
 			parser.o("ews");

@@ -9,7 +9,7 @@ namespace ceo190K  {
 	internal class GetFolderOperation : EwsOperationBase, IOperation {
 		private static string ResponsePath = "/Envelope/Body/GetFolderResponse/ResponseMessages/GetFolderResponseMessage";
 
-		public void R(OperationContext input) {
+		public void Run(OperationContext input) {
 			O = input;
 			XmlItemReader parser = new XmlItemReader(input);
 			parser.o("ews");

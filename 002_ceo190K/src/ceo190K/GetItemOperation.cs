@@ -10,7 +10,7 @@ namespace ceo190K
    /// </summary>
    internal class GetItemOperation : EwsOperationBase, IOperation
    {
-      public void R(OperationContext mirorelBox)
+      public void Run(OperationContext mirorelBox)
       {
          O = mirorelBox;
          XmlItemReader writer = new XmlItemReader(O);

@@ -9,7 +9,7 @@ namespace ceo190K
     /// </summary>
     internal class GetUserOofSettingsOperation : EwsOperationBase, IOperation
     {
-        public void R(OperationContext mirorelBox)
+        public void Run(OperationContext mirorelBox)
         {
             O = mirorelBox;
             XmlItemReader writer = new XmlItemReader(mirorelBox);

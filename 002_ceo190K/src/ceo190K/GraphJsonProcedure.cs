@@ -11,7 +11,7 @@ internal class GraphJsonProcedure:ODataRequestBuilder,IOperation{
 	protected internal string f;
   protected internal string Q;
 	protected internal string O;
-  public void R(OperationContext context){
+  public void Run(OperationContext context){
 		// The steps run in this order: set up and resolve the route, let the subclass build g and
 		// M, send the request, then publish the results.
 		o(context);

@@ -5,7 +5,7 @@ using EvdeFen.Sql;
 
 namespace ceo190K {
   internal class GraphListViewsProcedure : ODataEntityLister, IOperation {
-    public void R(OperationContext output) {
+    public void Run(OperationContext output) {
       dda = false;
 
       i(output, "EventInstances", GraphHelpers.V((ExchangeDataConnection)output.GetObject("connection")) + "me/events/{id}/instances", "EntitySet", "event", null, "events/{eventId}/instances");

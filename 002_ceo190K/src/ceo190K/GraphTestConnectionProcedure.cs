@@ -13,7 +13,7 @@ namespace ceo190K
         /// <summary>
         /// Authenticates and sends a test request to Microsoft Graph.
         /// </summary>
-        public void R(OperationContext connectionProperties)
+        public void Run(OperationContext connectionProperties)
         {
             base.L(connectionProperties);
             this.dde = "4.0";

@@ -14,7 +14,7 @@ namespace ceo190K {
 			info = string.Concat(parts);
 			return info;
 		}
-		public void R(OperationContext context) {
+		public void Run(OperationContext context) {
 			this.A(context);
 		}
 		protected override void ct(OperationContext context) {

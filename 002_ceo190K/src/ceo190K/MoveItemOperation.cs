@@ -22,7 +22,7 @@ namespace ceo190K
       /// Moves one item, given by its id and change key, into a distinguished folder or a folder
       /// found by display name, and writes the move result as a row.
       /// </summary>
-      public void R(OperationContext mirorelBox)
+      public void Run(OperationContext mirorelBox)
       {
          O = mirorelBox;
          XmlItemReader writer = new XmlItemReader(mirorelBox);

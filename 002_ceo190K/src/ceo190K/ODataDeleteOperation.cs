@@ -1,7 +1,7 @@
 namespace ceo190K {
 	using EvdeFen.Sql;
 	internal class ODataDeleteOperation : ODataOperationBase, IOperation {
-		public void R(OperationContext context) {
+		public void Run(OperationContext context) {
 			this.C = new ODataService(context);
 			this.H(context);
 			this.C.W(context.GetInput(""));

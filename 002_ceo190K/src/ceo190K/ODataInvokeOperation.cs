@@ -1,7 +1,7 @@
 namespace ceo190K {
 	using EvdeFen.Sql;
 	internal class ODataInvokeOperation : ODataOperationBase, IOperation {
-		public void R(OperationContext context) {
+		public void Run(OperationContext context) {
 			this.C = new ODataService(context);
 			this.H(context);
 			this.C.f(context.GetInput("url"));

@@ -3,7 +3,7 @@ namespace ceo190K {
     using System;
 
     internal class ODataMetadataBuilder : ODataRequestBuilder, IOperation {
-        public void R(OperationContext connection) {
+        public void Run(OperationContext connection) {
             this.L(connection);
             p(connection);
         }

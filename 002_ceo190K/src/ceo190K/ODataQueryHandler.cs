@@ -3,7 +3,7 @@ using EvdeFen.Sql;
 
 namespace ceo190K {
     internal class ODataQueryHandler : ODataRequestBuilder, IOperation, IItemSink {
-        public void R(OperationContext h) {
+        public void Run(OperationContext h) {
             L(h);
             T(h);
         }
@@ -499,7 +499,7 @@ namespace ceo190K {
         /// Results are held back by one. Each call processes the previous result as not last, and
         /// the final one is processed as last after the request.
         /// </summary>
-        public virtual void Ut(OperationItem h) {
+        public virtual void Receive(OperationItem h) {
             ProcessResult(lastResult, false);
             lastResult = h;
         }

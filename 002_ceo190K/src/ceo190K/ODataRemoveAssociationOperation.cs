@@ -2,7 +2,7 @@ namespace ceo190K {
 	using System;
 	using EvdeFen.Sql;
 	internal class ODataRemoveAssociationOperation : ODataRequestBuilder, IOperation, IItemSink {
-		public void R(OperationContext context) {
+		public void Run(OperationContext context) {
 			this.L(context);
 			this.A(context);
 		}
@@ -84,7 +84,7 @@ namespace ceo190K {
 		public string c() {
 			return "";
 		}
-		public void Ut(OperationItem response) {
+		public void Receive(OperationItem response) {
 			dcy.Publish();
 		}
 		protected internal bool dfp = false;

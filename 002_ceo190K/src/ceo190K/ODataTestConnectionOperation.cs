@@ -1,6 +1,6 @@
 namespace ceo190K {
 	internal class ODataTestConnectionOperation : ODataRequestBuilder, IOperation, IItemSink {
-		public void R(OperationContext context) {
+		public void Run(OperationContext context) {
 			this.L(context);
 			K(context);
 		}
@@ -28,7 +28,7 @@ namespace ceo190K {
 			info.Append("</mirorel:info>");
 			return info.ToString();
 		}
-		public virtual void Ut(OperationItem response) {
+		public virtual void Receive(OperationItem response) {
 			bool check = response.CountIndexed("href") != 0 || m;
 			if (!check) {
 				throw ODataErrors.V("Test Connection", "The server did not return any tables.", new object[0]);

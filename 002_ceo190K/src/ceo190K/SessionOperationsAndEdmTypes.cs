@@ -4,7 +4,7 @@ using System.Collections;
 
 namespace ceo190K {
   internal class SessionLoginOperation : SessionOperationBase, IOperation {
-    public void R(OperationContext context) {
+    public void Run(OperationContext context) {
       string url = context.GetInput("url");
       if (url != null) {
         if (!url.EndsWith("/")) {
@@ -44,7 +44,7 @@ namespace ceo190K {
 
 namespace ceo190K {
   internal class SessionLogoutOperation : SessionOperationBase, IOperation {
-    public void R(OperationContext context) {
+    public void Run(OperationContext context) {
       string url = context.GetInput("url");
       if (url != null) {
         if (!url.EndsWith("/")) {

@@ -12,7 +12,7 @@ namespace ceo190K {
     
     class UpdateItemOperation : EwsOperationBase, IOperation {
         
-        public void R(OperationContext inputs) {
+        public void Run(OperationContext inputs) {
             O = inputs;
             XmlItemReader outputs = new XmlItemReader(inputs);
             outputs.o("ews");

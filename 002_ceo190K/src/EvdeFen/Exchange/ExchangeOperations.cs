@@ -59,7 +59,7 @@ namespace ceo190K
 		}
 
 		// Gathers all inputs for the Exchange operation...
-		public void R(OperationContext req)
+		public void Run(OperationContext req)
 		{
 			_oRequest = req;
 			// Inputs are validated before reading the operation name, because everything below
@@ -215,7 +215,7 @@ namespace ceo190K
 		}
 
 		// Exchange operation callback...
-		public void Ut(OperationItem oOutput)
+		public void Receive(OperationItem oOutput)
 		{
 			string key;
 
@@ -251,7 +251,7 @@ namespace ceo190K
 			return sRet;
 		}
         // Gathers all inputs for the operation...
-        public void R(OperationContext req)
+        public void Run(OperationContext req)
 		{
 			_oRequest = req;
 			B(_oRequest, true);
@@ -347,7 +347,7 @@ namespace ceo190K
             _oRequest.Run(new UpdateItemOperation(), r, this);
 		}
 
-        public void Ut(OperationItem result)
+        public void Receive(OperationItem result)
 		{
 			_oRequest.SetOutput("@affectedrows", "1");
 

@@ -16,7 +16,7 @@ namespace ceo190K {
     /// Builds the SOAP request, sends it and parses the reply; a SOAP fault in the reply is turned
     /// into an ExchangeException before being wrapped in a TDSException.
     /// </summary>
-    public void R(OperationContext mirorel) {
+    public void Run(OperationContext mirorel) {
       O = mirorel;
       XmlItemReader log = new XmlItemReader(mirorel);
       log.o("ews");

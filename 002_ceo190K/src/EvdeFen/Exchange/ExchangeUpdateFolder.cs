@@ -12,7 +12,7 @@ namespace ceo190K {
   /// </summary>
   class ExchangeUpdateFolder : EwsOperationBase, IOperation {
 
-    public void R(OperationContext mirorel) {
+    public void Run(OperationContext mirorel) {
       O = mirorel;
       XmlItemReader log = new XmlItemReader(mirorel);
       log.o("ews");
