@@ -1124,7 +1124,7 @@ namespace ceo190K {
 				columns.j(5, this.columnPattern, "ColumnName");
 			}
 			string pseudoColumnsProperty = this.dataConnection.GetConnectionProperty("PseudoColumns");
-			SimpleList<PseudoColumn> pseudoColumns = MetadataColumns.C(pseudoColumnsProperty, table);
+			SimpleList<PseudoColumn> pseudoColumns = MetadataColumns.PseudoColumns(pseudoColumnsProperty, table);
 			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			for (int i = 0; i < columns.B(); i++)
 			{
@@ -1145,7 +1145,7 @@ namespace ceo190K {
 				}
 				else
 				{
-					condition = isPseudoColumn && !MetadataColumns.p(pseudoColumns, info.GetColumnName());
+					condition = isPseudoColumn && !MetadataColumns.IsPseudoColumn(pseudoColumns, info.GetColumnName());
 					if (condition)
 					{
 						continue;
@@ -1488,14 +1488,14 @@ namespace ceo190K {
 				{
 					catalogsColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
-					catalogsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_catalogs", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					catalogsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_catalogs", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					EnsureCustomCatalogs();
 					condition = customCatalogs != null;
 					if (condition)
 					{
 						foreach (ExtraColumn extraColumn in customCatalogs)
 						{
-							catalogsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_catalogs", extraColumn.Name, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+							catalogsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_catalogs", extraColumn.Name, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 						}
 					}
 				}
@@ -1512,8 +1512,8 @@ namespace ceo190K {
 				{
 					schemasColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
-					schemasColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_schemas", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					schemasColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_schemas", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					schemasColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_schemas", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					schemasColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_schemas", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
 			return new TableColumns(schemasColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
@@ -1528,12 +1528,12 @@ namespace ceo190K {
 				{
 					tablesViewsColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
-					tablesViewsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_tablesviews", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					tablesViewsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_tablesviews", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					tablesViewsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_tablesviews", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					tablesViewsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_tablesviews", "TableType", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					tablesViewsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_tablesviews", "Description", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					tablesViewsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_tablesviews", "IsUpdateable", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+					tablesViewsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_tablesviews", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					tablesViewsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_tablesviews", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					tablesViewsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_tablesviews", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					tablesViewsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_tablesviews", "TableType", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					tablesViewsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_tablesviews", "Description", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					tablesViewsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_tablesviews", "IsUpdateable", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
 					// Table extras come before view extras, and GetTablesViewsRows adds its values
 					// in that same order. Reordering one side without the other shifts every extra
 					// column.
@@ -1543,7 +1543,7 @@ namespace ceo190K {
 					{
 						foreach (ExtraColumn extraColumn in customTablesViews)
 						{
-							tablesViewsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_tablesviews", extraColumn.Name, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+							tablesViewsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_tablesviews", extraColumn.Name, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 						}
 					}
 					// Keys are lower-cased column names mapped to their position. Position i runs
@@ -1568,20 +1568,20 @@ namespace ceo190K {
 				{
 					tablesColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
-					tablesColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_tables", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					tablesColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_tables", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					tablesColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_tables", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					tablesColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_tables", "TableType", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					tablesColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_tables", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					tablesColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_tables", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					tablesColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_tables", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					tablesColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_tables", "TableType", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 					// Only Description here is built with the value true in this argument, unlike
 					// every other column.
-					tablesColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_tables", "Description", "512", ordinal++, "string", false, true, "true", "", "", "", false, null, false));
+					tablesColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_tables", "Description", "512", ordinal++, "string", false, true, "true", "", "", "", false, null, false));
 					EnsureCustomTables();
 					condition = customTables != null;
 					if (condition)
 					{
 						foreach (ExtraColumn extraColumn in customTables)
 						{
-							tablesColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_tables", extraColumn.Name, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+							tablesColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_tables", extraColumn.Name, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 						}
 					}
 				}
@@ -1598,19 +1598,19 @@ namespace ceo190K {
 				{
 					viewsColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
-					viewsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_views", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					viewsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_views", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					viewsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_views", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					viewsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_views", "TableType", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					viewsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_views", "Description", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					viewsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_views", "IsUpdateable", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+					viewsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_views", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					viewsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_views", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					viewsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_views", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					viewsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_views", "TableType", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					viewsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_views", "Description", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					viewsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_views", "IsUpdateable", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
 					EnsureCustomViews();
 					condition = customViews != null;
 					if (condition)
 					{
 						foreach (ExtraColumn extraColumn in customViews)
 						{
-							viewsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_views", extraColumn.Name, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+							viewsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_views", extraColumn.Name, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 						}
 					}
 				}
@@ -1627,16 +1627,16 @@ namespace ceo190K {
 				{
 					informationColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
-					informationColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_information", "Product", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					informationColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_information", "Version", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					informationColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_information", "Datasource", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					informationColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_information", "NodeId", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					informationColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_information", "HelpURL", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					informationColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_information", "License", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					informationColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_information", "Location", "4096", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					informationColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_information", "Environment", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					informationColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_information", "DataSyncVersion", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					informationColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_information", "DataSyncCategory", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					informationColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_information", "Product", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					informationColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_information", "Version", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					informationColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_information", "Datasource", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					informationColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_information", "NodeId", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					informationColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_information", "HelpURL", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					informationColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_information", "License", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					informationColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_information", "Location", "4096", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					informationColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_information", "Environment", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					informationColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_information", "DataSyncVersion", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					informationColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_information", "DataSyncCategory", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
 			return new TableColumns(informationColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
@@ -1675,35 +1675,35 @@ namespace ceo190K {
 		private static void AddColumnsMetadata(SimpleList<EvdeFen.Sql.ColumnInfo> list, string catalog, string schema, string table, SimpleList<ExtraColumn> extraColumns)
 		{
 			int ordinal = 0;
-			list.Add(MetadataColumns.w(catalog, schema, table, "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-			list.Add(MetadataColumns.w(catalog, schema, table, "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-			list.Add(MetadataColumns.w(catalog, schema, table, "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-			list.Add(MetadataColumns.w(catalog, schema, table, "ColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-			list.Add(MetadataColumns.w(catalog, schema, table, "DataType", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
-			list.Add(MetadataColumns.w(catalog, schema, table, "DataTypeName", "32", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-			list.Add(MetadataColumns.w(catalog, schema, table, "Length", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
-			list.Add(MetadataColumns.w(catalog, schema, table, "NumericScale", "5", ordinal++, "int", false, true, null, "", "", "", false, null, false));
-			list.Add(MetadataColumns.w(catalog, schema, table, "IsNullable", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-			list.Add(MetadataColumns.w(catalog, schema, table, "Description", "1024", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-			list.Add(MetadataColumns.w(catalog, schema, table, "Ordinal", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
-			list.Add(MetadataColumns.w(catalog, schema, table, "IsAutoIncrement", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-			list.Add(MetadataColumns.w(catalog, schema, table, "IsGeneratedColumn", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-			list.Add(MetadataColumns.w(catalog, schema, table, "IsReadOnly", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-			list.Add(MetadataColumns.w(catalog, schema, table, "IsKey", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-			list.Add(MetadataColumns.w(catalog, schema, table, "NumericPrecision", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
-			list.Add(MetadataColumns.w(catalog, schema, table, "IsHidden", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-			list.Add(MetadataColumns.w(catalog, schema, table, "IsArray", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+			list.Add(MetadataColumns.Column(catalog, schema, table, "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+			list.Add(MetadataColumns.Column(catalog, schema, table, "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+			list.Add(MetadataColumns.Column(catalog, schema, table, "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+			list.Add(MetadataColumns.Column(catalog, schema, table, "ColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+			list.Add(MetadataColumns.Column(catalog, schema, table, "DataType", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+			list.Add(MetadataColumns.Column(catalog, schema, table, "DataTypeName", "32", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+			list.Add(MetadataColumns.Column(catalog, schema, table, "Length", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+			list.Add(MetadataColumns.Column(catalog, schema, table, "NumericScale", "5", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+			list.Add(MetadataColumns.Column(catalog, schema, table, "IsNullable", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+			list.Add(MetadataColumns.Column(catalog, schema, table, "Description", "1024", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+			list.Add(MetadataColumns.Column(catalog, schema, table, "Ordinal", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+			list.Add(MetadataColumns.Column(catalog, schema, table, "IsAutoIncrement", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+			list.Add(MetadataColumns.Column(catalog, schema, table, "IsGeneratedColumn", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+			list.Add(MetadataColumns.Column(catalog, schema, table, "IsReadOnly", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+			list.Add(MetadataColumns.Column(catalog, schema, table, "IsKey", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+			list.Add(MetadataColumns.Column(catalog, schema, table, "NumericPrecision", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+			list.Add(MetadataColumns.Column(catalog, schema, table, "IsHidden", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+			list.Add(MetadataColumns.Column(catalog, schema, table, "IsArray", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
 			OrderedNameMap extraInfo = new OrderedNameMap();
 			extraInfo.Put("IsPseudoColumn", "true");
 			// Only this column carries IsPseudoColumn extra info, so row filtering in
 			// GetColumnRows treats it as a pseudo column.
-			list.Add(MetadataColumns.U(catalog, schema, table, "IsPseudoColumn", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false, false, null, extraInfo));
+			list.Add(MetadataColumns.ColumnWithExtraInfo(catalog, schema, table, "IsPseudoColumn", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false, false, null, extraInfo));
 			bool condition = extraColumns != null;
 			if (condition)
 			{
 				foreach (ExtraColumn extraColumn in extraColumns)
 				{
-					list.Add(MetadataColumns.w(catalog, schema, table, extraColumn.Name, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					list.Add(MetadataColumns.Column(catalog, schema, table, extraColumn.Name, "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
 		}
@@ -1717,10 +1717,10 @@ namespace ceo190K {
 				{
 					identityColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
-					identityColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_identity", "Id", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					identityColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_identity", "Batch", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					identityColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_identity", "Operation", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					identityColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_identity", "Message", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					identityColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_identity", "Id", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					identityColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_identity", "Batch", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					identityColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_identity", "Operation", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					identityColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_identity", "Message", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
 			return new TableColumns(identityColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
@@ -1735,16 +1735,16 @@ namespace ceo190K {
 				{
 					indexesColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
-					indexesColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_indexes", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					indexesColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_indexes", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					indexesColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_indexes", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					indexesColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_indexes", "IndexName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					indexesColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_indexes", "ColumnName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					indexesColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_indexes", "IsUnique", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-					indexesColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_indexes", "IsPrimary", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-					indexesColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_indexes", "Type", "12", ordinal++, "short", false, true, null, "", "", "", false, null, false));
-					indexesColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_indexes", "SortOrder", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					indexesColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_indexes", "Ordinal_Position", "12", ordinal++, "short", false, true, null, "", "", "", false, null, false));
+					indexesColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_indexes", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					indexesColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_indexes", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					indexesColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_indexes", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					indexesColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_indexes", "IndexName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					indexesColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_indexes", "ColumnName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					indexesColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_indexes", "IsUnique", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+					indexesColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_indexes", "IsPrimary", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+					indexesColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_indexes", "Type", "12", ordinal++, "short", false, true, null, "", "", "", false, null, false));
+					indexesColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_indexes", "SortOrder", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					indexesColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_indexes", "Ordinal_Position", "12", ordinal++, "short", false, true, null, "", "", "", false, null, false));
 				}
 			}
 			return new TableColumns(indexesColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
@@ -1759,11 +1759,11 @@ namespace ceo190K {
 				{
 					proceduresColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
-					proceduresColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_procedures", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					proceduresColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_procedures", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					proceduresColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_procedures", "ProcedureName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					proceduresColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_procedures", "Description", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					proceduresColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_procedures", "ProcedureType", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					proceduresColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_procedures", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					proceduresColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_procedures", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					proceduresColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_procedures", "ProcedureName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					proceduresColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_procedures", "Description", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					proceduresColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_procedures", "ProcedureType", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
 			return new TableColumns(proceduresColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
@@ -1778,21 +1778,21 @@ namespace ceo190K {
 				{
 					procedureParametersColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
-					procedureParametersColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_procedureparameters", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					procedureParametersColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_procedureparameters", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					procedureParametersColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_procedureparameters", "ProcedureName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					procedureParametersColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_procedureparameters", "ColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					procedureParametersColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_procedureparameters", "Direction", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
-					procedureParametersColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_procedureparameters", "DataType", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
-					procedureParametersColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_procedureparameters", "DataTypeName", "32", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					procedureParametersColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_procedureparameters", "NumericPrecision", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
-					procedureParametersColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_procedureparameters", "Length", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
-					procedureParametersColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_procedureparameters", "NumbericScale", "5", ordinal++, "int", false, true, null, "", "", "", false, null, false));
-					procedureParametersColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_procedureparameters", "IsNullable", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-					procedureParametersColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_procedureparameters", "IsRequired", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-					procedureParametersColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_procedureparameters", "IsArray", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-					procedureParametersColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_procedureparameters", "Description", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					procedureParametersColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_procedureparameters", "Ordinal", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+					procedureParametersColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_procedureparameters", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					procedureParametersColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_procedureparameters", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					procedureParametersColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_procedureparameters", "ProcedureName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					procedureParametersColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_procedureparameters", "ColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					procedureParametersColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_procedureparameters", "Direction", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+					procedureParametersColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_procedureparameters", "DataType", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+					procedureParametersColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_procedureparameters", "DataTypeName", "32", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					procedureParametersColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_procedureparameters", "NumericPrecision", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+					procedureParametersColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_procedureparameters", "Length", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+					procedureParametersColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_procedureparameters", "NumbericScale", "5", ordinal++, "int", false, true, null, "", "", "", false, null, false));
+					procedureParametersColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_procedureparameters", "IsNullable", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+					procedureParametersColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_procedureparameters", "IsRequired", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+					procedureParametersColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_procedureparameters", "IsArray", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+					procedureParametersColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_procedureparameters", "Description", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					procedureParametersColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_procedureparameters", "Ordinal", "12", ordinal++, "int", false, true, null, "", "", "", false, null, false));
 				}
 			}
 			return new TableColumns(procedureParametersColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
@@ -1807,18 +1807,18 @@ namespace ceo190K {
 				{
 					keyColumnsColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
-					keyColumnsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_keycolumns", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					keyColumnsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_keycolumns", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					keyColumnsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_keycolumns", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					keyColumnsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_keycolumns", "ColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					keyColumnsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_keycolumns", "IsKey", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-					keyColumnsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_keycolumns", "IsForeignKey", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-					keyColumnsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_keycolumns", "PrimaryKeyName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					keyColumnsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_keycolumns", "ForeignKeyName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					keyColumnsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_keycolumns", "ReferencedCatalogName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					keyColumnsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_keycolumns", "ReferencedSchemaName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					keyColumnsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_keycolumns", "ReferencedTableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					keyColumnsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_keycolumns", "ReferencedColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					keyColumnsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_keycolumns", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					keyColumnsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_keycolumns", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					keyColumnsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_keycolumns", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					keyColumnsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_keycolumns", "ColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					keyColumnsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_keycolumns", "IsKey", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+					keyColumnsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_keycolumns", "IsForeignKey", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+					keyColumnsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_keycolumns", "PrimaryKeyName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					keyColumnsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_keycolumns", "ForeignKeyName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					keyColumnsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_keycolumns", "ReferencedCatalogName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					keyColumnsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_keycolumns", "ReferencedSchemaName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					keyColumnsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_keycolumns", "ReferencedTableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					keyColumnsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_keycolumns", "ReferencedColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
 			return new TableColumns(keyColumnsColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
@@ -1833,18 +1833,18 @@ namespace ceo190K {
 				{
 					foreignKeysColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
-					foreignKeysColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_keycolumns", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					foreignKeysColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_keycolumns", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					foreignKeysColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_keycolumns", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					foreignKeysColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_keycolumns", "ColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					foreignKeysColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_keycolumns", "IsKey", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-					foreignKeysColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_keycolumns", "IsForeignKey", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-					foreignKeysColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_keycolumns", "PrimaryKeyName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					foreignKeysColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_keycolumns", "ForeignKeyName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					foreignKeysColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_keycolumns", "ReferencedCatalogName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					foreignKeysColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_keycolumns", "ReferencedSchemaName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					foreignKeysColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_keycolumns", "ReferencedTableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					foreignKeysColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_keycolumns", "ReferencedColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					foreignKeysColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_keycolumns", "CatalogName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					foreignKeysColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_keycolumns", "SchemaName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					foreignKeysColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_keycolumns", "TableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					foreignKeysColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_keycolumns", "ColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					foreignKeysColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_keycolumns", "IsKey", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+					foreignKeysColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_keycolumns", "IsForeignKey", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+					foreignKeysColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_keycolumns", "PrimaryKeyName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					foreignKeysColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_keycolumns", "ForeignKeyName", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					foreignKeysColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_keycolumns", "ReferencedCatalogName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					foreignKeysColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_keycolumns", "ReferencedSchemaName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					foreignKeysColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_keycolumns", "ReferencedTableName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					foreignKeysColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_keycolumns", "ReferencedColumnName", "512", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
 			return new TableColumns(foreignKeysColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
@@ -1859,16 +1859,16 @@ namespace ceo190K {
 				{
 					connectionPropsColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
-					connectionPropsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_connection_props", "Name", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					connectionPropsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_connection_props", "ShortDescription", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					connectionPropsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_connection_props", "Type", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					connectionPropsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_connection_props", "Values", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					connectionPropsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_connection_props", "Default", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					connectionPropsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_connection_props", "Category", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					connectionPropsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_connection_props", "Required", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
-					connectionPropsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_connection_props", "Value", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					connectionPropsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_connection_props", "IsSessionProperty", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					connectionPropsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_connection_props", "IsSensitive", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					connectionPropsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_connection_props", "Name", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					connectionPropsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_connection_props", "ShortDescription", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					connectionPropsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_connection_props", "Type", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					connectionPropsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_connection_props", "Values", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					connectionPropsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_connection_props", "Default", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					connectionPropsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_connection_props", "Category", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					connectionPropsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_connection_props", "Required", "3", ordinal++, "boolean", false, true, null, "", "", "", false, null, false));
+					connectionPropsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_connection_props", "Value", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					connectionPropsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_connection_props", "IsSessionProperty", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					connectionPropsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_connection_props", "IsSensitive", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
 			return new TableColumns(connectionPropsColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
@@ -1883,8 +1883,8 @@ namespace ceo190K {
 				{
 					sqlInfoColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
-					sqlInfoColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_sqlinfo", "NAME", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					sqlInfoColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_sqlinfo", "VALUE", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					sqlInfoColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_sqlinfo", "NAME", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					sqlInfoColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_sqlinfo", "VALUE", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
 			return new TableColumns(sqlInfoColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
@@ -1899,12 +1899,12 @@ namespace ceo190K {
 				{
 					queryStatsColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
-					queryStatsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_querystats", "Id", "255", ordinal++, "string", true, true, null, "", "", "", false, null, false));
-					queryStatsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_querystats", "ConnectionId", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					queryStatsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_querystats", "Sql", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					queryStatsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_querystats", "StartTime", "255", ordinal++, "timestamp", false, true, null, "", "", "", false, null, false));
-					queryStatsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_querystats", "IsRunning", "3", ordinal++, "boolean", false, false, null, "", "", "", false, null, false));
-					queryStatsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_querystats", "AffectedRows", "255", ordinal++, "long", false, false, null, "", "", "", false, null, false));
+					queryStatsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_querystats", "Id", "255", ordinal++, "string", true, true, null, "", "", "", false, null, false));
+					queryStatsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_querystats", "ConnectionId", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					queryStatsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_querystats", "Sql", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					queryStatsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_querystats", "StartTime", "255", ordinal++, "timestamp", false, true, null, "", "", "", false, null, false));
+					queryStatsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_querystats", "IsRunning", "3", ordinal++, "boolean", false, false, null, "", "", "", false, null, false));
+					queryStatsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_querystats", "AffectedRows", "255", ordinal++, "long", false, false, null, "", "", "", false, null, false));
 				}
 			}
 			return new TableColumns(queryStatsColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
@@ -1919,16 +1919,16 @@ namespace ceo190K {
 				{
 					syncStatusColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
-					syncStatusColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_syncstatus", "ReplicateId", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					syncStatusColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_syncstatus", "Source", "4000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					syncStatusColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_syncstatus", "Destination", "4000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					syncStatusColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_syncstatus", "Query", "4000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					syncStatusColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_syncstatus", "LastModTime", "255", ordinal++, "timestamp", false, true, null, "", "", "", false, null, false));
-					syncStatusColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_syncstatus", "LastRunTime", "255", ordinal++, "timestamp", false, true, null, "", "", "", false, null, false));
-					syncStatusColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_syncstatus", "Status", "255", ordinal++, "string", false, false, null, "", "", "", false, null, false));
-					syncStatusColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_syncstatus", "Info", "255", ordinal++, "string", false, false, null, "", "", "", false, null, false));
-					syncStatusColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_syncstatus", "AffectedRows", "255", ordinal++, "long", false, false, null, "", "", "", false, null, false));
-					syncStatusColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_syncstatus", "Other", "4000", ordinal++, "string", true, true, null, "", "", "", false, null, false));
+					syncStatusColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_syncstatus", "ReplicateId", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					syncStatusColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_syncstatus", "Source", "4000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					syncStatusColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_syncstatus", "Destination", "4000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					syncStatusColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_syncstatus", "Query", "4000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					syncStatusColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_syncstatus", "LastModTime", "255", ordinal++, "timestamp", false, true, null, "", "", "", false, null, false));
+					syncStatusColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_syncstatus", "LastRunTime", "255", ordinal++, "timestamp", false, true, null, "", "", "", false, null, false));
+					syncStatusColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_syncstatus", "Status", "255", ordinal++, "string", false, false, null, "", "", "", false, null, false));
+					syncStatusColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_syncstatus", "Info", "255", ordinal++, "string", false, false, null, "", "", "", false, null, false));
+					syncStatusColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_syncstatus", "AffectedRows", "255", ordinal++, "long", false, false, null, "", "", "", false, null, false));
+					syncStatusColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_syncstatus", "Other", "4000", ordinal++, "string", true, true, null, "", "", "", false, null, false));
 				}
 			}
 
@@ -1944,8 +1944,8 @@ namespace ceo190K {
 				{
 					optionsColumns = new SimpleList<EvdeFen.Sql.ColumnInfo>();
 					int ordinal = 0;
-					optionsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_options", "Name", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
-					optionsColumns.Add(MetadataColumns.w("EvdeFen", "Exchange", "sys_options", "Value", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					optionsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_options", "Name", "255", ordinal++, "string", false, true, null, "", "", "", false, null, false));
+					optionsColumns.Add(MetadataColumns.Column("EvdeFen", "Exchange", "sys_options", "Value", "2000", ordinal++, "string", false, true, null, "", "", "", false, null, false));
 				}
 			}
 			return new TableColumns(optionsColumns.ToArray(typeof(EvdeFen.Sql.ColumnInfo)));
