@@ -219,7 +219,7 @@ namespace ceo190K {
 		/// <summary>A coded error whose message the layer's table gives in the language set, formatted with its arguments.</summary>
 		internal static OperationException B(IMessageTable messages, string code, string message, params object[] args) {
 			string text = messages == null ? message : AL.DefaultIfEmpty(messages.v(asi, message), message);
-			return OperationErrors.j(code, text, args ?? new object[0]);
+			return OperationErrors.Create(code, text, args ?? new object[0]);
 		}
 	}
 

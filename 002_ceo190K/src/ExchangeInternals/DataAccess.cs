@@ -51,7 +51,7 @@ namespace ceo190K {
 		private OperationItem GraphInput() {
 			OperationItem values = new OperationItem();
 			if (Graph) {
-				values.ReplaceAttribute("url", GraphHelpers.V(connection));
+				values.ReplaceAttribute("url", GraphHelpers.GraphRoot(connection));
 			}
 			return values;
 		}

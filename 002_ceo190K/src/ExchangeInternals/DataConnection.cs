@@ -324,7 +324,7 @@ namespace ceo190K {
 
 		private OperationItem[] RunGraph(string procedure, string table) {
 			OperationItem values = new OperationItem();
-			values.ReplaceAttribute("url", GraphHelpers.V(this));
+			values.ReplaceAttribute("url", GraphHelpers.GraphRoot(this));
 			if (table != null) {
 				values.ReplaceAttribute("tablename", table);
 			}

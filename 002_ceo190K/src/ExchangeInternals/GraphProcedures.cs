@@ -7,7 +7,7 @@ using EvdeFen.Sql;
 namespace ceo190K {
 	internal static partial class GraphHelpers {
 		/// <summary>The Graph root of a connection: its Server, else the Graph service (v1.0); it ends in '/'.</summary>
-		public static string V(IDataConnection connection) {
+		public static string GraphRoot(IDataConnection connection) {
 			string root = connection == null ? null : connection.GetConnectionProperty("Server");
 			if (AL.IsNullOrEmpty(root)) {
 				root = "https://graph.microsoft.com/v1.0/";
@@ -138,7 +138,7 @@ namespace ceo190K {
 			new string[] { "Groups", "group" }, new string[] { "MailFolders", "mailFolder" }, new string[] { "Messages", "message" }, new string[] { "Users", "user" } };
 
 		public void Run(OperationContext output) {
-			string root = GraphHelpers.V((ExchangeDataConnection)output.GetObject("connection"));
+			string root = GraphHelpers.GraphRoot((ExchangeDataConnection)output.GetObject("connection"));
 			foreach (string[] table in tables) {
 				GraphListViewsProcedure.i(output, table[0], root + table[0].ToLower(), "EntitySet", table[1], null, null);
 			}

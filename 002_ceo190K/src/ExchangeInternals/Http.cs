@@ -159,7 +159,7 @@ namespace ceo190K {
 					throw new WrappedOperationException(ex);
 				}
 				string text = Read(response);
-				throw OperationErrors.j(statusCode.ToString(CultureInfo.InvariantCulture), "HTTP error {0}: {1}", new object[] { statusCode, AL.IsNullOrEmpty(text) ? response.StatusDescription : Error(text) });
+				throw OperationErrors.Create(statusCode.ToString(CultureInfo.InvariantCulture), "HTTP error {0}: {1}", new object[] { statusCode, AL.IsNullOrEmpty(text) ? response.StatusDescription : Error(text) });
 			}
 		}
 
@@ -223,7 +223,7 @@ namespace ceo190K {
 				if (statusCode == 500 && !AL.IsNullOrEmpty(text) && responseContentType.ToLower().Contains("xml")) {
 					return text;
 				}
-				throw OperationErrors.j(statusCode.ToString(CultureInfo.InvariantCulture), "HTTP error {0}: {1}", new object[] { statusCode, response.StatusDescription });
+				throw OperationErrors.Create(statusCode.ToString(CultureInfo.InvariantCulture), "HTTP error {0}: {1}", new object[] { statusCode, response.StatusDescription });
 			}
 			Take(response);
 			string result = Read(response);
@@ -447,7 +447,7 @@ namespace ceo190K {
 
 	/// <summary>Builds coded errors from a format and its arguments.</summary>
 	internal static class OperationErrors {
-		public static OperationException j(string code, string format, params object[] args) {
+		public static OperationException Create(string code, string format, params object[] args) {
 			return new OperationException(code, string.Format(CultureInfo.InvariantCulture, format, args));
 		}
 	}

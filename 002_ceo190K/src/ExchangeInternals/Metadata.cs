@@ -107,7 +107,7 @@ namespace ceo190K {
 
 	/// <summary>Makes an empty row of a metadata table.</summary>
 	internal static class MetadataRows {
-		public static OperationItem G() {
+		public static OperationItem NewRow() {
 			return new OperationItem();
 		}
 	}

@@ -7,10 +7,10 @@ using EvdeFen.Sql;
 namespace ceo190K {
 	/// <summary>The OAuth errors: E builds a coded error, D formats a message.</summary>
 	internal static class OAuthErrors {
-		internal static OperationException E(string code, string message, params object[] args) {
-			return new OperationException(code, D(message, args));
+		internal static OperationException Create(string code, string message, params object[] args) {
+			return new OperationException(code, Format(message, args));
 		}
-		internal static string D(string message, params object[] args) {
+		internal static string Format(string message, params object[] args) {
 			return args == null || args.Length == 0 ? message : string.Format(System.Globalization.CultureInfo.InvariantCulture, message, args);
 		}
 	}
@@ -39,7 +39,7 @@ namespace ceo190K {
 			OperationItem input = context.Input();
 			string url = input.GetAttribute("OAuthAuthorizationUrl");
 			if (AL.IsNullOrEmpty(url)) {
-				throw OAuthErrors.E("GetOAuthAuthorizationURL", "The OAuthAuthorizationUrl must be specified.");
+				throw OAuthErrors.Create("GetOAuthAuthorizationURL", "The OAuthAuthorizationUrl must be specified.");
 			}
 			StringBuilder query = new StringBuilder();
 			Append(query, "client_id", input.GetAttribute("client_id"));
@@ -121,7 +121,7 @@ namespace ceo190K {
 			if (token == null || !token.TryGetValue("access_token", out value)) {
 				object error;
 				string message = token != null && token.TryGetValue("error_description", out error) ? Convert.ToString(error) : response;
-				throw OAuthErrors.E("GetOAuthAccessToken", message);
+				throw OAuthErrors.Create("GetOAuthAccessToken", message);
 			}
 			context.SetOutput("OAuthAccessToken", Convert.ToString(value));
 			if (token.TryGetValue("refresh_token", out value)) {

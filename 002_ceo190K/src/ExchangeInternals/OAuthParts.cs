@@ -121,7 +121,7 @@ namespace ceo190K {
 		public void j() {
 			X509Certificate2 certificate = Certificate();
 			if (certificate == null) {
-				throw OAuthErrors.E("OAuthException", "The certificate {0} was not found in {1}.", subject, store);
+				throw OAuthErrors.Create("OAuthException", "The certificate {0} was not found in {1}.", subject, store);
 			}
 			RSA key = certificate.GetRSAPrivateKey();
 			signature = key.SignData(Encoding.UTF8.GetBytes(data), HashAlgorithmName.SHA1, RSASignaturePadding.Pkcs1);

@@ -155,13 +155,13 @@ namespace ceo190K {
 	}
 
 	/// <summary>
-	/// The Graph settings of a connection: GraphHelpers.E gives the column of a table that refers to its
-	/// parent (References), GraphHelpers.I gives the input the access token (OAuthAccessToken, else one got
-	/// with the refresh token); GraphSignIn.r says whether the connection signs in as an application, with
+	/// The Graph settings of a connection: GraphHelpers.ReferenceColumn gives the column of a table that refers to its
+	/// parent (References), GraphHelpers.SetAccessToken gives the input the access token (OAuthAccessToken, else one got
+	/// with the refresh token); GraphSignIn.IsApplication says whether the connection signs in as an application, with
 	/// no signed-in user (me).
 	/// </summary>
 	internal static partial class GraphHelpers {
-		public static ColumnInfo E(IDataConnection connection, string table) {
+		public static ColumnInfo ReferenceColumn(IDataConnection connection, string table) {
 			foreach (ColumnInfo column in connection.GetColumns(null, null, table)) {
 				if (!AL.IsNullOrEmpty(column.GetExtraInfo("References"))) {
 					return column;
@@ -170,7 +170,7 @@ namespace ceo190K {
 			return null;
 		}
 
-		public static void I(OperationItem input) {
+		public static void SetAccessToken(OperationItem input) {
 			if (!AL.IsNullOrEmpty(input.GetAttribute("oauthaccesstoken"))) {
 				return;
 			}
@@ -191,7 +191,7 @@ namespace ceo190K {
 	}
 
 	internal static class GraphSignIn {
-		public static bool r(IDataConnection connection) {
+		public static bool IsApplication(IDataConnection connection) {
 			return AL.EqualsIgnoreCase(connection.GetConnectionProperty("OAuthGrantType"), "CLIENT") || AL.EqualsIgnoreCase(connection.GetConnectionProperty("AuthScheme"), "AzureServicePrincipal");
 		}
 	}

@@ -92,7 +92,7 @@ namespace ceo190K {
 	/// <summary>Coded errors of the OData layer, from a format and its arguments.</summary>
 	internal static class ODataErrors {
 		public static OperationException V(string code, string message, object[] arguments) {
-			return OperationErrors.j(code, message, arguments);
+			return OperationErrors.Create(code, message, arguments);
 		}
 	}
 

@@ -47,10 +47,10 @@ namespace ceo190K {
 	/// info text.
 	/// </summary>
 	internal static class OperationInputInfo {
-		public static string E(string kind) {
+		public static string SettingsInput(string kind) {
 			return "<input name='" + kind + ":*' desc='The connection settings of the " + kind + " operations.' />";
 		}
-		public static string K(string kind, string group) {
+		public static string GroupSettingsInput(string kind, string group) {
 			return "<input name='" + kind + ":" + group + "*' desc='The " + group + " settings of the " + kind + " operations.' />";
 		}
 	}

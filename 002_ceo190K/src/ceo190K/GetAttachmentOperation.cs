@@ -67,7 +67,7 @@ namespace ceo190K  {
 					parser.V(contentType);
 				}
 				else {
-					throw OperationErrors.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[] {contentType});
+					throw OperationErrors.Create("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[] {contentType});
 				}
 
 				// Check if the call was successful or if we encountered an error

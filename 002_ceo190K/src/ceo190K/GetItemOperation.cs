@@ -161,7 +161,7 @@ namespace ceo190K
             }
             else
             {
-               throw OperationErrors.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[1] { requestString });
+               throw OperationErrors.Create("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[1] { requestString });
             }
 
             // For the attendee lookup the raw response is handed back to the caller in the

@@ -63,7 +63,7 @@ namespace ceo190K
                 }
                 else
                 {
-                    throw OperationErrors.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[1] { requestString });
+                    throw OperationErrors.Create("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[1] { requestString });
                 }
 
                 // see if there's a response error
@@ -146,7 +146,7 @@ namespace ceo190K
         {
             string a =
                 "<mirorel:info desc='Updates the specified Item on an Exchange Instance.'>" +
-                OperationInputInfo.E("ews") +
+                OperationInputInfo.SettingsInput("ews") +
                 "<input name=server         desc='The URL to use for connecting to the Exchange server.' required=true />" +
                 "<input name=user           desc='The user to use for authenticating to the Exchange server.' required=false />" +
                 "<input name=password       desc='The password to use for authenticating to the Exchange server.' required=false />" +

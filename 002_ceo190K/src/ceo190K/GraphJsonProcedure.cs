@@ -22,7 +22,7 @@ internal class GraphJsonProcedure:ODataRequestBuilder,IOperation{
   
   public virtual void o(OperationContext context){
     L(context);
-    GraphHelpers.I(w);
+    GraphHelpers.SetAccessToken(w);
     ResolveRoute((ExchangeDataConnection)context.GetObject("connection"));
 
     //all commands here are the same operation
@@ -72,7 +72,7 @@ internal class GraphJsonProcedure:ODataRequestBuilder,IOperation{
   private void ResolveRoute(ExchangeDataConnection connection){
     // If GraphSignIn.r holds for this connection, UserId is required, and the query fails when it is
     // empty.
-    if(GraphSignIn.r(connection) && AL.IsNullOrEmpty(connection.GetConnectionProperty("UserId"))){
+    if(GraphSignIn.IsApplication(connection) && AL.IsNullOrEmpty(connection.GetConnectionProperty("UserId"))){
       throw GraphResources.K("500","Required Input or Connection Property: [{0}] is missing, or not supported by this query.",new object[]{"UserId"});
     }
 

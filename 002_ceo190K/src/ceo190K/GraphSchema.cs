@@ -8,10 +8,10 @@ namespace ceo190K {
     public void Run(OperationContext output) {
       dda = false;
 
-      i(output, "EventInstances", GraphHelpers.V((ExchangeDataConnection)output.GetObject("connection")) + "me/events/{id}/instances", "EntitySet", "event", null, "events/{eventId}/instances");
+      i(output, "EventInstances", GraphHelpers.GraphRoot((ExchangeDataConnection)output.GetObject("connection")) + "me/events/{id}/instances", "EntitySet", "event", null, "events/{eventId}/instances");
 
-      i(output, "MessageAttachments", GraphHelpers.V((ExchangeDataConnection)output.GetObject("connection")) + "me/mail/attachments", "EntitySet", "attachment", null, "messages/{messageId}/attachments");
-      i(output, "EventAttachments", GraphHelpers.V((ExchangeDataConnection)output.GetObject("connection")) + "me/events/attachments", "EntitySet", "attachment", null, "events/{eventId}/attachments");
+      i(output, "MessageAttachments", GraphHelpers.GraphRoot((ExchangeDataConnection)output.GetObject("connection")) + "me/mail/attachments", "EntitySet", "attachment", null, "messages/{messageId}/attachments");
+      i(output, "EventAttachments", GraphHelpers.GraphRoot((ExchangeDataConnection)output.GetObject("connection")) + "me/events/attachments", "EntitySet", "attachment", null, "events/{eventId}/attachments");
     }
 
     public static void i(OperationContext output, string tableName, string href, string kind, string entity, string supportsOffset, string expansionUrl) {
@@ -117,7 +117,7 @@ namespace ceo190K {
       C = QueryHelpers.GetTableColumns(connection, dju);
       LoadUserAndGroup(input);
 
-      djw = GraphHelpers.E(connection, dju);
+      djw = GraphHelpers.ReferenceColumn(connection, dju);
       if (djv.GetStatementType() == EvdeFen.Sql.StatementType.UPDATE
           || djv.GetStatementType() == EvdeFen.Sql.StatementType.DELETE) {
         recordId = input.GetInput("id");
@@ -176,7 +176,7 @@ namespace ceo190K {
     }
 
     public string B() {
-      return GraphHelpers.V(graph) + m() + BuildStatementPath();
+      return GraphHelpers.GraphRoot(graph) + m() + BuildStatementPath();
     }
 
     protected internal string m() {
@@ -298,7 +298,7 @@ namespace ceo190K {
 
     private void LoadUserAndGroup(OperationContext input) {
       ExchangeDataConnection connection = (ExchangeDataConnection)input.GetObject("connection");
-      noCurrentUser = GraphSignIn.r(connection);
+      noCurrentUser = GraphSignIn.IsApplication(connection);
 
       if (noCurrentUser && C.H("userId") && AL.IsNullOrEmpty(input.GetInput("userid")) && AL.IsNullOrEmpty(connection.GetConnectionProperty("UserId"))) {
         throw GraphResources.K("500", "Required Input or Connection Property: [{0}] is missing, or not supported by this query.", "UserId");
@@ -528,7 +528,7 @@ namespace ceo190K {
       SimpleList<DependencyFilterDataAccess.TableDependency> result = new SimpleList<DependencyFilterDataAccess.TableDependency>();
 
       if (this.statement != null) {
-        EvdeFen.Sql.ColumnInfo columnInfo = GraphHelpers.E(connection, statement.GetTableName());
+        EvdeFen.Sql.ColumnInfo columnInfo = GraphHelpers.ReferenceColumn(connection, statement.GetTableName());
 
         if (RequiresDependency(columnInfo, statement)) {
           DependencyFilterDataAccess.TableDependency qm = new DependencyFilterDataAccess.TableDependency(columnInfo.GetColumnName(),

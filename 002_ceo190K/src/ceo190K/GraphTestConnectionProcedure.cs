@@ -17,12 +17,12 @@ namespace ceo190K
         {
             base.L(connectionProperties);
             this.dde = "4.0";
-            GraphHelpers.I(this.w);
+            GraphHelpers.SetAccessToken(this.w);
 
-            String uri = GraphHelpers.V(this.ddd) + "me";
-            if (GraphSignIn.r(this.ddd))
+            String uri = GraphHelpers.GraphRoot(this.ddd) + "me";
+            if (GraphSignIn.IsApplication(this.ddd))
             {
-                uri = GraphHelpers.V(this.ddd) + "users?$top=1";
+                uri = GraphHelpers.GraphRoot(this.ddd) + "users?$top=1";
             }
 
             HttpRequestSettings r1 = new HttpRequestSettings(this.w);

@@ -674,7 +674,7 @@ namespace ceo190K {
 			{
 				foreach (EvdeFen.Sql.CatalogInfo catalog in catalogs)
 				{
-					OperationItem row = MetadataRows.G();
+					OperationItem row = MetadataRows.NewRow();
 					row.SetAttribute("CatalogName", catalog.GetCatalogName());
 					condition = extraColumns != null;
 					if (condition)
@@ -708,7 +708,7 @@ namespace ceo190K {
 			{
 				foreach (EvdeFen.Sql.SchemaInfo schema in schemas)
 				{
-					OperationItem row = MetadataRows.G();
+					OperationItem row = MetadataRows.NewRow();
 					row.SetAttribute("CatalogName", schema.GetCatalogName());
 					row.SetAttribute("SchemaName", schema.GetSchemaName());
 					rows.Add(row);
@@ -758,7 +758,7 @@ namespace ceo190K {
 			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			for (int i = 0; i < tables.B(); i++)
 			{
-				OperationItem row = MetadataRows.G();
+				OperationItem row = MetadataRows.NewRow();
 				EvdeFen.Sql.TableInfo info = tables.j(i);
 				row.SetAttribute("CatalogName", info.GetCatalogName());
 				row.SetAttribute("SchemaName", info.GetSchemaName());
@@ -833,7 +833,7 @@ namespace ceo190K {
 				{
 					foreach (OperationItem entry in entries)
 					{
-						OperationItem row = MetadataRows.G();
+						OperationItem row = MetadataRows.NewRow();
 						// Without a key column, the entry's own Id field is read.
 						row.SetAttribute("Id", entry.GetAttribute(AL.IsNullOrEmpty(keyColumn) ? "Id" : keyColumn));
 						row.SetAttribute("Batch", batch);
@@ -881,7 +881,7 @@ namespace ceo190K {
 						int keyIndex = AL.IsNullOrEmpty(keyColumn) ? -1 : metadata.u(keyColumn, null);
 						while (resultSet.Next())
 						{
-							OperationItem row = MetadataRows.G();
+							OperationItem row = MetadataRows.NewRow();
 							condition = keyIndex > -1;
 							if (condition)
 							{
@@ -939,7 +939,7 @@ namespace ceo190K {
 			for (int i = 0; i < indexes.B(); i++)
 			{
 				EvdeFen.Sql.IndexInfo info = indexes.u(i);
-				OperationItem row = MetadataRows.G();
+				OperationItem row = MetadataRows.NewRow();
 				row.SetAttribute("CatalogName", info.GetCatalogName());
 				row.SetAttribute("SchemaName", info.GetSchemaName());
 				row.SetAttribute("TableName", info.GetTableName());
@@ -971,7 +971,7 @@ namespace ceo190K {
 			}
 			for (int i = 0; i < views.B(); i++)
 			{
-				OperationItem row = MetadataRows.G();
+				OperationItem row = MetadataRows.NewRow();
 				EvdeFen.Sql.TableInfo info = views.j(i);
 				row.SetAttribute("CatalogName", info.GetCatalogName());
 				row.SetAttribute("SchemaName", info.GetSchemaName());
@@ -1128,7 +1128,7 @@ namespace ceo190K {
 			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			for (int i = 0; i < columns.B(); i++)
 			{
-				OperationItem row = MetadataRows.G();
+				OperationItem row = MetadataRows.NewRow();
 				EvdeFen.Sql.ColumnInfo info = columns.N(i);
 				bool isPseudoColumn = AL.ParseBool(info.GetExtraInfo("IsPseudoColumn"), false);
 				// When pseudo columns are requested, only pseudo columns are returned. Otherwise
@@ -1343,7 +1343,7 @@ namespace ceo190K {
 			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			for (int i = 0; i < procedures.B(); i++)
 			{
-				OperationItem row = MetadataRows.G();
+				OperationItem row = MetadataRows.NewRow();
 				EvdeFen.Sql.SpInfo info = procedures.Q(i);
 				row.SetAttribute("CatalogName", info.GetCatalogName());
 				row.SetAttribute("SchemaName", info.GetSchemaName());
@@ -1383,7 +1383,7 @@ namespace ceo190K {
 			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			for (int i = 0; i < procedureParameters.B(); i++)
 			{
-				OperationItem row = MetadataRows.G();
+				OperationItem row = MetadataRows.NewRow();
 				EvdeFen.Sql.SpParameterInfo info = procedureParameters.x(i);
 				row.SetAttribute("CatalogName", info.GetCatalogName());
 				row.SetAttribute("SchemaName", info.GetSchemaName());
@@ -1432,7 +1432,7 @@ namespace ceo190K {
 			status.I(replicate);
 			while (status.Q())
 			{
-				OperationItem row = MetadataRows.G();
+				OperationItem row = MetadataRows.NewRow();
 				row.SetAttribute("ReplicateId", status.K());
 				row.SetAttribute("Query", status.C());
 				row.SetAttribute("Source", status.L());
@@ -1468,7 +1468,7 @@ namespace ceo190K {
 
 		private static OperationItem ToQueryStatsRow(QueryStat stats)
 		{
-			OperationItem row = MetadataRows.G();
+			OperationItem row = MetadataRows.NewRow();
 			row.SetAttribute("Id", stats.P);
 			row.SetAttribute("ConnectionId", stats.x);
 			row.SetAttribute("Sql", stats.l);
@@ -2031,7 +2031,7 @@ namespace ceo190K {
 			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			foreach (EvdeFen.Sql.ForeignKeyInfo foreignKey in foreignKeys)
 			{
-				OperationItem row = MetadataRows.G();
+				OperationItem row = MetadataRows.NewRow();
 				row.SetAttribute("CatalogName", foreignKey.GetFkCatalogName());
 				row.SetAttribute("SchemaName", foreignKey.GetFkSchemaName());
 				row.SetAttribute("TableName", foreignKey.GetFkTableName());
@@ -2059,7 +2059,7 @@ namespace ceo190K {
 			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			foreach (EvdeFen.Sql.ColumnInfo column in columns)
 			{
-				OperationItem row = MetadataRows.G();
+				OperationItem row = MetadataRows.NewRow();
 				row.SetAttribute("CatalogName", column.GetCatalogName());
 				row.SetAttribute("SchemaName", column.GetSchemaName());
 				row.SetAttribute("TableName", column.GetTableName());
@@ -2167,7 +2167,7 @@ namespace ceo190K {
 		private SimpleList<OperationItem> GetInformationRows()
 		{
 			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
-			OperationItem row = MetadataRows.G();
+			OperationItem row = MetadataRows.NewRow();
 			row.SetAttribute("Product", ProviderInfo.T("Product"));
 			row.SetAttribute("Version", ProviderInfo.T("Version"));
 			row.SetAttribute("Datasource", ProviderInfo.T("Datasource"));
@@ -2451,7 +2451,7 @@ namespace ceo190K {
 
 		private static OperationItem SqlInfoRow(string name, string value)
 		{
-			OperationItem row = MetadataRows.G();
+			OperationItem row = MetadataRows.NewRow();
 			row.SetAttribute("NAME", name);
 			row.SetAttribute("VALUE", value);
 			return row;
@@ -2459,7 +2459,7 @@ namespace ceo190K {
 
 		private static OperationItem OptionRow(string name, string value)
 		{
-			OperationItem row = MetadataRows.G();
+			OperationItem row = MetadataRows.NewRow();
 			row.SetAttribute("Name", name);
 			row.SetAttribute("Value", value);
 			return row;

@@ -113,7 +113,7 @@ namespace ceo190K
             }
             else
             {
-               throw OperationErrors.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[1] { requestString });
+               throw OperationErrors.Create("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[1] { requestString });
             }
 
             // Reading ResponseClass together with ResponseCode lets a failed move come back as row

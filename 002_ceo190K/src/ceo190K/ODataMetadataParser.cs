@@ -101,7 +101,7 @@ namespace ceo190K {
             if (this.contentType.Equals("XML")) {
                 B.Q(buffer, offset, count);
             } else {
-                parseError = OperationErrors.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[] { this.contentType });
+                parseError = OperationErrors.Create("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[] { this.contentType });
             }
         }
 

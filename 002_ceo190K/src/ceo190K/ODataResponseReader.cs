@@ -283,7 +283,7 @@ namespace ceo190K {
                             this.xmlReader.T(this.CollectionFormat);
                             this.xmlReader.m(text);
                         } else {
-                            this.error = OperationErrors.j("500", "Invalid markup. Expected xml or json, but instead found [{0}].", new object[] { this.dfx });
+                            this.error = OperationErrors.Create("500", "Invalid markup. Expected xml or json, but instead found [{0}].", new object[] { this.dfx });
                         }
                     }
                 } catch (Exception ex) {
@@ -310,7 +310,7 @@ namespace ceo190K {
                             this.xmlReader.T(this.CollectionFormat);
                             this.xmlReader.Q(buffer, offset, length);
                         } else {
-                            this.error = OperationErrors.j("500", "Invalid markup. Expected xml or json, but instead found [{0}].", new object[] { this.dfx });
+                            this.error = OperationErrors.Create("500", "Invalid markup. Expected xml or json, but instead found [{0}].", new object[] { this.dfx });
                         }
                     }
                 } catch (Exception ex) {

@@ -161,7 +161,7 @@ namespace ceo190K {
 						object[] args = new object[1] {
 							dfx
 						};
-						reader.lastError = OperationErrors.j(code, message, args);
+						reader.lastError = OperationErrors.Create(code, message, args);
 					}
 				}
 			}

@@ -50,7 +50,7 @@ namespace ceo190K {
         if (tempDirty.ToLower().Contains("xml")) {
           log.V(tempDirty);
         } else {
-          throw OperationErrors.j("500", "Invalid XML markup. Expected xml, but instead found [{0}].", tempDirty);
+          throw OperationErrors.Create("500", "Invalid XML markup. Expected xml, but instead found [{0}].", tempDirty);
         }
 
         // Any reply that does not contain NoError anywhere is treated as a failure, and the first
@@ -217,7 +217,7 @@ namespace ceo190K {
     /// </summary>
     protected internal virtual string MIROREL() {
       string rstream = "<mirorel:info desc='Updates the specified Item on an Exchange Instance.'>"
-             + OperationInputInfo.E("ews")
+             + OperationInputInfo.SettingsInput("ews")
              + "<input name=server         desc='The URL to use for connecting to the Exchange server.' required=true />"
              + "<input name=user           desc='The user to use for authenticating to the Exchange server.' required=false />"
              + "<input name=password       desc='The password to use for authenticating to the Exchange server.' required=false />"

@@ -137,7 +137,7 @@ namespace System.Data.CData.OAuthUtilities {
 				return "PLAINTEXT";
 			default:
 				// Values passed to SetSignatureMethod outside 0–3 surface here when signing.
-				throw new WrappedOperationException(OAuthErrors.D("Unknown signature method.", new object[0]));
+				throw new WrappedOperationException(OAuthErrors.Format("Unknown signature method.", new object[0]));
 			}
 		}
 		public void SetSignatureMethod(int S) {
@@ -409,7 +409,7 @@ namespace System.Data.CData.OAuthUtilities {
 
 			string URIScheme = StringHelpers.Substring(URL, 0, index).ToLower();
 			if ( (!URIScheme.Equals("http://")) && (!URIScheme.Equals("https://")) ) {
-				throw OAuthErrors.E("OAuthException", "Invalid URL.", new object[0]);
+				throw OAuthErrors.Create("OAuthException", "Invalid URL.", new object[0]);
 			}
 			sb.Append(EncodeParam(URIScheme, OauthVersion));
 
@@ -424,7 +424,7 @@ namespace System.Data.CData.OAuthUtilities {
 			string Hostname = StringHelpers.Substring(URL, 0, index).ToLower();
 
 			if (Hostname.Length < 1) {
-				throw OAuthErrors.E("OAuthException", "Invalid URL.", new object[0]);
+				throw OAuthErrors.Create("OAuthException", "Invalid URL.", new object[0]);
 			}
 
 			URL = (index < URL.Length) ? StringHelpers.Substring(URL, index) : "";
@@ -543,7 +543,7 @@ namespace System.Data.CData.OAuthUtilities {
 						AddParamIfMissing("oauth_signature", AL.ToBase64(HmacSha1.ComputeMac(HashAlgorithm.Create("SHA1"), HmacSha1.PrepareKey(HashAlgorithm.Create("SHA1"), SignatureString), HttpString)));
 					}
 					catch(Exception) {
-						throw OAuthErrors.E("OAuthException", "Cryptographic packages not available, unable to compute HMAC.", new object[0]);
+						throw OAuthErrors.Create("OAuthException", "Cryptographic packages not available, unable to compute HMAC.", new object[0]);
 					}
 				}
 				else if(SignatureMethod == HMAC_SHA256) {
@@ -552,7 +552,7 @@ namespace System.Data.CData.OAuthUtilities {
 						AddParamIfMissing("oauth_signature", AL.ToBase64(HmacSha1.ComputeMac(HashAlgorithm.Create("SHA-256"), HmacSha1.PrepareKey(HashAlgorithm.Create("SHA-256"), SignatureString), HttpString)));
 					}
 					catch(Exception) {
-						throw OAuthErrors.E("OAuthException", "Cryptographic packages not available, unable to compute HMAC.", new object[0]);
+						throw OAuthErrors.Create("OAuthException", "Cryptographic packages not available, unable to compute HMAC.", new object[0]);
 					}
 				}    
 				else if(SignatureMethod == RSA_SHA1){
@@ -575,7 +575,7 @@ namespace System.Data.CData.OAuthUtilities {
 						AddParamIfMissing("oauth_signature", AL.ToBase64(Signature));
 					}
 					catch(Exception) {
-						throw OAuthErrors.E("OAuthException", "Unable to set the oauth signature.", new object[0]);
+						throw OAuthErrors.Create("OAuthException", "Unable to set the oauth signature.", new object[0]);
 					}
 				}
 			}
@@ -803,7 +803,7 @@ namespace System.Data.CData.OAuthUtilities {
 			}
 
 			if (AL.IsNullOrEmpty(AccessTokenURL)) {
-				throw OAuthErrors.E("OAuthException", "No access token URL specified.", new object[0]);
+				throw OAuthErrors.Create("OAuthException", "No access token URL specified.", new object[0]);
 			}
 
 			//1.0
@@ -813,10 +813,10 @@ namespace System.Data.CData.OAuthUtilities {
 					AddParamIfMissing("oauth_verifier", Verifier);
 				}
 				if (AL.IsNullOrEmpty(ConsumerKey)) {
-					throw OAuthErrors.E("OAuthException", "No client Id specified in ClientId property.", new object[0]);
+					throw OAuthErrors.Create("OAuthException", "No client Id specified in ClientId property.", new object[0]);
 				}
 				if (AL.IsNullOrEmpty(ConsumerSecret)) {
-					throw OAuthErrors.E("OAuthException", "No client secret specified in ClientSecret property.", new object[0]);
+					throw OAuthErrors.Create("OAuthException", "No client secret specified in ClientSecret property.", new object[0]);
 				}
 			}
 			//2.0
@@ -839,12 +839,12 @@ namespace System.Data.CData.OAuthUtilities {
 					if (AccessTokenGrantType == IMPLICIT) {
 						// The implicit grant returns its token from the authorization URL, so it
 						// has no token request.
-						throw OAuthErrors.E("OAuthException", "Invalid authorization grant type.", new object[0]);
+						throw OAuthErrors.Create("OAuthException", "Invalid authorization grant type.", new object[0]);
 					}
 
 					if(AccessTokenGrantType == AUTHORIZATIONCODE) {
 						if (AL.IsNullOrEmpty(Verifier)) {
-							throw OAuthErrors.E("OAuthException", "No AuthorizationCode specified.", new object[0]);
+							throw OAuthErrors.Create("OAuthException", "No AuthorizationCode specified.", new object[0]);
 						}
 					}
 	  
@@ -873,7 +873,7 @@ namespace System.Data.CData.OAuthUtilities {
 							}
 						} else {
 							if (AL.IsNullOrEmpty(RefreshToken)) {
-								throw OAuthErrors.E("OAuthException", "RefreshToken is required to refresh the access token.", new object[0]);
+								throw OAuthErrors.Create("OAuthException", "RefreshToken is required to refresh the access token.", new object[0]);
 							}
 							AddParamIfMissing("refresh_token", RefreshToken);
 							if (UseHash && !UsingBasicAuth) {
@@ -983,13 +983,13 @@ namespace System.Data.CData.OAuthUtilities {
 		public void RequestToken(string RequestTokenURL) {
 
 			if (AL.IsNullOrEmpty(ConsumerKey)) {
-				throw OAuthErrors.E("OAuthException", "No client Id specified in ClientId property.", new object[0]);
+				throw OAuthErrors.Create("OAuthException", "No client Id specified in ClientId property.", new object[0]);
 			}
 			if (AL.IsNullOrEmpty(ConsumerSecret)) {
-				throw OAuthErrors.E("OAuthException", "No client secret specified in ClientSecret property.", new object[0]);
+				throw OAuthErrors.Create("OAuthException", "No client secret specified in ClientSecret property.", new object[0]);
 			}
 			if (AL.IsNullOrEmpty(RequestTokenURL)) {
-				throw OAuthErrors.E("OAuthException", "No request token URL specified.", new object[0]);
+				throw OAuthErrors.Create("OAuthException", "No request token URL specified.", new object[0]);
 			}
 
 			if (AL.IsNullOrEmpty(CallbackURL)) {
@@ -1012,7 +1012,7 @@ namespace System.Data.CData.OAuthUtilities {
 		public string GetAuthorizationURL(string authorizationURL, OrderedNameMap extraParams) {
 
 			if (AL.IsNullOrEmpty(authorizationURL)) {
-				throw OAuthErrors.E("OAuthException", "No authorization URL specified.", new object[0]);
+				throw OAuthErrors.Create("OAuthException", "No authorization URL specified.", new object[0]);
 			}
 
 			TextBuilder authURL = new TextBuilder();
@@ -1040,17 +1040,17 @@ namespace System.Data.CData.OAuthUtilities {
 				if(OauthVersion==OAUTH_VERSION_1)
 				{
 					if (AL.IsNullOrEmpty(Token)) {
-						throw OAuthErrors.E("OAuthException", "No token specified in Token property.", new object[0]);
+						throw OAuthErrors.Create("OAuthException", "No token specified in Token property.", new object[0]);
 					}
 					authURL.Append( "oauth_token=");
 					authURL.Append(EncodeParam(Token, OauthVersion));
 				}else if(OauthVersion==OAUTH_VERSION_2) {
 					if (AL.IsNullOrEmpty(ConsumerKey)) {
-						throw OAuthErrors.E("OAuthException", "No client Id specified in ClientId property.", new object[0]);
+						throw OAuthErrors.Create("OAuthException", "No client Id specified in ClientId property.", new object[0]);
 					}
 					if( (AccessTokenGrantType != AUTHORIZATIONCODE) &&  (AccessTokenGrantType != IMPLICIT)  && 
 						(AccessTokenGrantType != WEB_SERVER) ) {
-						throw OAuthErrors.E("OAuthException", "Invalid authorization grant type.", new object[0]);
+						throw OAuthErrors.Create("OAuthException", "Invalid authorization grant type.", new object[0]);
 					}
 					AddParamIfMissing("client_id",ConsumerKey);
 					// The code grant asks for "code". Implicit and web_server both ask for
