@@ -46,7 +46,7 @@ namespace ceo190K {
 				Initialize();
 			}
 			if (r != null) {
-				w.u(r);
+				w.SetLog(r);
 			}
 			o();
 			w.Open();

@@ -7,7 +7,7 @@ namespace ceo190K {
 		/// (ExchangeProviderConfig.m), with the enhanced-SQL layers when SupportEnhancedSQL is on.
 		/// </summary>
 		internal override IDataAccess GetDataAccess() {
-			return DataConnection.iO();
+			return DataConnection.DataAccessChain();
 		}
 	}
 }

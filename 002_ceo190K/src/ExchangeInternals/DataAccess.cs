@@ -58,7 +58,7 @@ namespace ceo190K {
 
 		public override IResultSet ExecuteQuery(SQLQuery query, QueryParameterCollection parameters, int behavior) {
 			SqlParser parser = query.GetQuery();
-			QueryStat stats = QueryStatLog.Y(Data.yZ(), parser.GetOriginal());
+			QueryStat stats = QueryStatLog.Y(Data.Id(), parser.GetOriginal());
 			try {
 				IResultSet result = Run(query, parser, parameters, behavior);
 				stats.bgj = Math.Max(0, result.GetRowsAffected());

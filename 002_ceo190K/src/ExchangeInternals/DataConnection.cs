@@ -35,12 +35,12 @@ namespace ceo190K {
 		}
 
 		/// <summary>Whether queries go to the service as written (QueryPassthrough), with no filters added or splits made.</summary>
-		internal bool bQ() {
-			return eP("QueryPassthrough", false);
+		internal bool IsQueryPassthrough() {
+			return BoolProperty("QueryPassthrough", false);
 		}
 
 		/// <summary>Whether the connection is open.</summary>
-		internal bool E() {
+		internal bool IsOpen() {
 			return open;
 		}
 		internal void Open() {
@@ -52,11 +52,11 @@ namespace ceo190K {
 			inTransaction = false;
 		}
 		/// <summary>The timeout in seconds (Timeout, 60 by default).</summary>
-		internal int bR() {
+		internal int Timeout() {
 			return G("timeout", 60);
 		}
 		/// <summary>Sets the log handler; null removes it.</summary>
-		internal void u(ConnectionBase.LogEventHandler handler) {
+		internal void SetLog(ConnectionBase.LogEventHandler handler) {
 			log = handler;
 		}
 		internal void Log(string message) {
@@ -65,15 +65,15 @@ namespace ceo190K {
 			}
 		}
 		/// <summary>Sets the schema definitions to read; null clears them.</summary>
-		internal void Y(ISchemaDefinitionSource definitions) {
+		internal void SetSchemaDefinition(ISchemaDefinitionSource definitions) {
 			schemaDefinition = definitions;
 		}
 		/// <summary>The isolation level of the next transaction.</summary>
-		internal void W(int level) {
+		internal void SetIsolationLevel(int level) {
 			isolationLevel = level;
 		}
 		/// <summary>Begins a transaction.</summary>
-		internal void f() {
+		internal void BeginTransaction() {
 			inTransaction = true;
 		}
 		internal void CommitTransaction() {
@@ -115,7 +115,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>Takes over the connection properties (names already normalised by AL.PropertyKey).</summary>
-		internal void S(OrderedNameMap values) {
+		internal void SetProperties(OrderedNameMap values) {
 			foreach (string key in values.Keys()) {
 				properties[key] = Convert.ToString(values.Get(key), CultureInfo.InvariantCulture);
 			}
@@ -125,74 +125,74 @@ namespace ceo190K {
 		private LastModification lastWrite;
 		private readonly string id = Guid.NewGuid().ToString("N");
 
-		internal LastModification ii() {
+		internal LastModification LastWrite() {
 			return lastWrite;
 		}
 
 		/// <summary>The id of this connection (sys_querystats, sys_syncstatus).</summary>
-		internal string yZ() {
+		internal string Id() {
 			return id;
 		}
 
 		/// <summary>The connection's cache database (none is kept).</summary>
-		internal CacheDatabase L() {
+		internal CacheDatabase GetCacheDatabase() {
 			return new CacheDatabase();
 		}
 
 		/// <summary>Writes a message to the connection's log.</summary>
-		internal void ek(string message, int level) {
+		internal void WriteLog(string message, int level) {
 			Log(message);
 		}
 
 		/// <summary>The data access chain the connection's statements run through (ExchangeProviderConfig.m).</summary>
-		internal IDataAccess iO() {
+		internal IDataAccess DataAccessChain() {
 			DataAccessOptions options = AL.ParseBool(GetConnectionProperty("supportenhancedsql"), true) ? DataAccessOptions.EnhancedQuery : DataAccessOptions.Default;
 			return ExchangeProviderConfig.m(this, options);
 		}
 
 		/// <summary>The extension that names the data types (none: the type names are the engine's).</summary>
-		internal IDataTypeExtension bf() {
+		internal IDataTypeExtension DataTypeExtension() {
 			return null;
 		}
 
-		internal DbOption bZ() {
+		internal DbOption BuildDbOption() {
 			return ExchangeProviderConfig.G.Build();
 		}
 
-		internal bool ev(DbOptions option, bool defaultValue) {
+		internal bool OptionAsBoolean(DbOptions option, bool defaultValue) {
 			return ExchangeProviderConfig.G.GetConfigAsBoolean(option, defaultValue);
 		}
 
-		internal string eR(DbOptions option, string defaultValue) {
+		internal string OptionAsString(DbOptions option, string defaultValue) {
 			return ExchangeProviderConfig.G.GetConfigAsString(option, defaultValue);
 		}
 
 		/// <summary>An option as a list text (a list option joined by commas).</summary>
-		internal string r(DbOptions option) {
+		internal string OptionAsList(DbOptions option) {
 			object value = ExchangeProviderConfig.G.GetConfigAsObject(option, null);
 			string[] list = value as string[];
 			return list != null ? string.Join(",", list) : (string)value;
 		}
 
-		internal object II(DbOptions option) {
+		internal object OptionAsObject(DbOptions option) {
 			return ExchangeProviderConfig.G.GetConfigAsObject(option, null);
 		}
 
 		/// <summary>Whether the provider's capability list (ProviderInfo.I) names the capability.</summary>
-		internal bool IV(string capability) {
+		internal bool HasCapability(string capability) {
 			return Array.Exists(ProviderInfo.I().Split(','), c => StringHelpers.EqualsIgnoreCase(c.Trim(), capability));
 		}
 
-		internal CatalogInfo[] Q() {
+		internal CatalogInfo[] Catalogs() {
 			return new CatalogInfo[] { new CatalogInfo(GetCatalogName(), null) };
 		}
 
-		internal SchemaInfo[] E(string catalog) {
+		internal SchemaInfo[] Schemas(string catalog) {
 			return new SchemaInfo[] { new SchemaInfo(GetCatalogName(), GetSchemaName(), null) };
 		}
 
 		/// <summary>The tables of the given types (all when none are given), sorted when the options ask.</summary>
-		internal TableListing l(string catalog, string schema, string table, string[] tableTypes, TableListingOptions options) {
+		internal TableListing Tables(string catalog, string schema, string table, string[] tableTypes, TableListingOptions options) {
 			List<TableInfo> found = new List<TableInfo>();
 			foreach (TableInfo info in GetTables(catalog, schema, table)) {
 				if (tableTypes == null || tableTypes.Length == 0 || Array.Exists(tableTypes, t => StringHelpers.EqualsIgnoreCase(t, info.GetTableType()))) {
@@ -207,27 +207,27 @@ namespace ceo190K {
 		}
 
 		/// <summary>The tables when the table types are customized (the provider keeps one kind).</summary>
-		internal TableListing w(string catalog, string schema, string table, string[] tableTypes, TableListingOptions options) {
-			return l(catalog, schema, table, tableTypes, options);
+		internal TableListing CustomizedTables(string catalog, string schema, string table, string[] tableTypes, TableListingOptions options) {
+			return Tables(catalog, schema, table, tableTypes, options);
 		}
 
-		internal TableListing r(string catalog, string schema, string view) {
+		internal TableListing Views(string catalog, string schema, string view) {
 			return new TableListing(GetViews(catalog, schema, view));
 		}
 
 		/// <summary>Tables and views together.</summary>
-		internal TableListing g(string catalog, string schema, string table, bool includeHidden) {
+		internal TableListing TablesAndViews(string catalog, string schema, string table, bool includeHidden) {
 			List<TableInfo> found = new List<TableInfo>(GetTables(catalog, schema, table));
 			found.AddRange(GetViews(catalog, schema, table));
 			return new TableListing(found);
 		}
 
 		/// <summary>The columns of a table, or of every table when none is named.</summary>
-		internal TableColumns mv(string catalog, string schema, string table) {
-			return new TableColumns(J(catalog, schema, table, null));
+		internal TableColumns AllColumns(string catalog, string schema, string table) {
+			return new TableColumns(Columns(catalog, schema, table, null));
 		}
 
-		internal ColumnInfo[] J(string catalog, string schema, string table, ColumnListingOptions options) {
+		internal ColumnInfo[] Columns(string catalog, string schema, string table, ColumnListingOptions options) {
 			if (!AL.IsNullOrEmpty(table)) {
 				return GetColumns(catalog, schema, table);
 			}
@@ -239,22 +239,22 @@ namespace ceo190K {
 		}
 
 		/// <summary>The foreign keys of a table (imported 1, exported 2): the Exchange tables declare none.</summary>
-		internal ForeignKeyInfo[] P(string catalog, string schema, string table, int kind) {
+		internal ForeignKeyInfo[] ForeignKeys(string catalog, string schema, string table, int kind) {
 			return new ForeignKeyInfo[0];
 		}
 
-		internal ProcedureListing a(string catalog, string schema, string procedure, bool includeHidden) {
+		internal ProcedureListing Procedures(string catalog, string schema, string procedure, bool includeHidden) {
 			return new ProcedureListing(GetProcedures(catalog, schema, procedure));
 		}
 
-		internal ProcedureParameterListing ml(string catalog, string schema, string procedure) {
+		internal ProcedureParameterListing ProcedureParameters(string catalog, string schema, string procedure) {
 			return new ProcedureParameterListing(GetProcedureParameters(catalog, schema, procedure));
 		}
 
 		/// <summary>The indexes of the tables: the key column of each is its primary key.</summary>
-		internal IndexListing mg(string catalog, string schema, string table) {
+		internal IndexListing Indexes(string catalog, string schema, string table) {
 			List<IndexInfo> found = new List<IndexInfo>();
-			foreach (ColumnInfo column in J(catalog, schema, table, null)) {
+			foreach (ColumnInfo column in Columns(catalog, schema, table, null)) {
 				if (column.GetIsKey()) {
 					found.Add(new IndexInfo(GetCatalogName(), GetSchemaName(), column.GetTableName(), "PrimaryKey", column.GetColumnName(), true, true, 0, "A", 1, null));
 				}
@@ -281,7 +281,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>A property read as a boolean, with a default.</summary>
-		internal bool eP(string name, bool defaultValue) {
+		internal bool BoolProperty(string name, bool defaultValue) {
 			return AL.ParseBool(GetConnectionProperty(name), defaultValue);
 		}
 

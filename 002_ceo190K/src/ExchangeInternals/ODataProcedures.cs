@@ -20,9 +20,9 @@ namespace ceo190K {
 		}
 
 		public void K(OperationContext context) {
-			allowResourceUrl = ddd.eP("AllowResourceUrl", allowResourceUrl);
+			allowResourceUrl = ddd.BoolProperty("AllowResourceUrl", allowResourceUrl);
 			w.SetAttribute("allowresourceurl", allowResourceUrl.ToString());
-			useSimpleNames = ddd.eP("UseSimpleNames", false);
+			useSimpleNames = ddd.BoolProperty("UseSimpleNames", false);
 			entityBaseUrl = w.GetAttribute("url");
 			if (!AL.IsNullOrEmpty(entityBaseUrl) && !entityBaseUrl.EndsWith("/")) {
 				entityBaseUrl += "/";

@@ -53,10 +53,10 @@ namespace ceo190K {
 					X += "/";
 				}
 			}
-			dda = ddd.eP("useidurl", dda);
-			ddb = ddd.eP("useetags", ddb);
-			q = !ddd.eP("ExcludeSelect", false);
-			ddl = ddd.eP("UseCSRFToken", ddl);
+			dda = ddd.BoolProperty("useidurl", dda);
+			ddb = ddd.BoolProperty("useetags", ddb);
+			q = !ddd.BoolProperty("ExcludeSelect", false);
+			ddl = ddd.BoolProperty("UseCSRFToken", ddl);
 		}
 
 		protected internal string f() { return dateFormat; }

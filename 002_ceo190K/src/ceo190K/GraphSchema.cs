@@ -356,7 +356,7 @@ namespace ceo190K {
     }
 
     public override EvdeFen.Sql.IResultSet ExecuteQuery(EvdeFen.Sql.SQLQuery query, EvdeFen.Sql.QueryParameterCollection parameters, int maxRows) {
-      if (!i.bQ()) {
+      if (!i.IsQueryPassthrough()) {
         B(query);
         return base.ExecuteQuery(query, parameters, maxRows);
       }
@@ -653,7 +653,7 @@ namespace ceo190K {
     protected internal string i;
     public abstract void gk();
     public EvdeFen.Sql.SQLQuery[] cd(ExchangeDataConnection connection, EvdeFen.Sql.SQLQuery query) {
-      if (connection.bQ()) {
+      if (connection.IsQueryPassthrough()) {
         return null;
       }
 

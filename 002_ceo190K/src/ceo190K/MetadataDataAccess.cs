@@ -108,7 +108,7 @@ namespace ceo190K {
 			if (isNb)
 			{
 				this.dataConnection = (ExchangeDataConnection)connection;
-				this.dataTypeExtension = this.dataConnection.bf();
+				this.dataTypeExtension = this.dataConnection.DataTypeExtension();
 			}
 		}
 		
@@ -133,7 +133,7 @@ namespace ceo190K {
 
 		public override EvdeFen.Sql.DbOption GetDbOption()
 		{
-			return this.dataConnection.bZ();
+			return this.dataConnection.BuildDbOption();
 		}
 
 		public override EvdeFen.Sql.ColumnInfo[] GetColumns(string catalog, string schema, string table)
@@ -661,7 +661,7 @@ namespace ceo190K {
 			EvdeFen.Sql.CatalogInfo[] catalogs = null;
 			try
 			{
-				catalogs = this.dataConnection.Q();
+				catalogs = this.dataConnection.Catalogs();
 			}
 			catch (System.Exception ex)
 			{
@@ -695,7 +695,7 @@ namespace ceo190K {
 			EvdeFen.Sql.SchemaInfo[] schemas = null;
 			try
 			{
-				schemas = this.dataConnection.E(catalogName);
+				schemas = this.dataConnection.Schemas(catalogName);
 			}
 			catch (System.Exception ex)
 			{
@@ -720,7 +720,7 @@ namespace ceo190K {
 		private SimpleList<OperationItem> GetTableRows(string catalog, string schema, string table, string[] tableTypes, SimpleList<ExtraColumn> extraColumns)
 		{
 			TableListingOptions options = new TableListingOptions();
-			options.j = this.dataConnection.ev(EvdeFen.Sql.DbOptions.ExpandCatalogSchemas, true);
+			options.j = this.dataConnection.OptionAsBoolean(EvdeFen.Sql.DbOptions.ExpandCatalogSchemas, true);
 			options.o = false;
 			options.k = ExchangeProviderConfig.G.GetConfigAsBoolean(EvdeFen.Sql.DbOptions.SortTables, true);
 			TableListing tables;
@@ -730,11 +730,11 @@ namespace ceo190K {
 				condition = ExchangeProviderConfig.G.GetConfigAsObject(EvdeFen.Sql.DbOptions.CustomizedTableTypes, null) == null;
 				if (condition)
 				{
-					tables = this.dataConnection.l(catalog, schema, table, tableTypes, options);
+					tables = this.dataConnection.Tables(catalog, schema, table, tableTypes, options);
 				}
 				else
 				{
-					tables = this.dataConnection.w(catalog, schema, table, tableTypes, options);
+					tables = this.dataConnection.CustomizedTables(catalog, schema, table, tableTypes, options);
 				}
 			}
 			catch (System.Exception ex)
@@ -781,7 +781,7 @@ namespace ceo190K {
 		private SimpleList<OperationItem> GetIdentityRows()
 		{
 			// Describes the outcome of the last write. With no stored result, the table is empty.
-			LastModification lastResult = this.dataConnection.ii();
+			LastModification lastResult = this.dataConnection.LastWrite();
 			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			bool condition = lastResult != null;
 			if (condition)
@@ -860,7 +860,7 @@ namespace ceo190K {
 				{
 					// When no entries are held in memory, they are read from the cached
 					// LastResultInfo set. If that set cannot be opened, the result is empty.
-					CacheDatabase cache = this.dataConnection.L();
+					CacheDatabase cache = this.dataConnection.GetCacheDatabase();
 					EvdeFen.Sql.IResultSet resultSet;
 					TableColumns metadata;
 					try
@@ -924,7 +924,7 @@ namespace ceo190K {
 		private SimpleList<OperationItem> GetIndexRows(string catalog, string schema, string table)
 		{
 			IndexListing indexes = null;
-			indexes = this.dataConnection.mg(catalog, schema, table);
+			indexes = this.dataConnection.Indexes(catalog, schema, table);
 			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			bool condition = !AL.HasWildcard(this.schemaPattern, null) || this.schemaPattern == null;
 			if (!condition)
@@ -957,7 +957,7 @@ namespace ceo190K {
 
 		private SimpleList<OperationItem> GetViewRows(string catalog, string schema, string table, SimpleList<ExtraColumn> extraColumns)
 		{
-			TableListing views = this.dataConnection.r(catalog, schema, table);
+			TableListing views = this.dataConnection.Views(catalog, schema, table);
 			SimpleList<OperationItem> rows = new SimpleList<OperationItem>();
 			bool condition = !AL.HasWildcard(this.schemaPattern, null) || this.schemaPattern == null;
 			if (!condition)
@@ -994,7 +994,7 @@ namespace ceo190K {
 
 		private SimpleList<OperationItem> GetTablesViewsRows(string catalog, string schema, string table)
 		{
-			TableListing tables = this.dataConnection.g(catalog, schema, table, false);
+			TableListing tables = this.dataConnection.TablesAndViews(catalog, schema, table, false);
 			bool condition = !AL.HasWildcard(this.schemaPattern, null) || this.schemaPattern == null;
 			if (!condition)
 			{
@@ -1005,7 +1005,7 @@ namespace ceo190K {
 			{
 				tables.j(5, this.tablePattern, "TableName");
 			}
-			condition = this.dataConnection.ev(EvdeFen.Sql.DbOptions.SortTables, true);
+			condition = this.dataConnection.OptionAsBoolean(EvdeFen.Sql.DbOptions.SortTables, true);
 			if (condition)
 			{
 				tables.G();
@@ -1078,13 +1078,13 @@ namespace ceo190K {
 			{
 				try
 				{
-					columns = this.dataConnection.mv(catalog, schema, table);
+					columns = this.dataConnection.AllColumns(catalog, schema, table);
 				}
 				catch (System.Exception ex)
 				{
 					// Load failures are reported to the connection and not thrown, so the query
 					// returns no rows instead of failing.
-					this.dataConnection.ek(ErrorMessages.FullMessage(ex), 1);
+					this.dataConnection.WriteLog(ErrorMessages.FullMessage(ex), 1);
 				}
 			}
 			else
@@ -1093,19 +1093,19 @@ namespace ceo190K {
 				options.P = true;
 				options.R = false;
 				options.Q = true;
-				condition = this.dataConnection.eP("ShowAPICallColumn", false);
+				condition = this.dataConnection.BoolProperty("ShowAPICallColumn", false);
 				if (condition)
 				{
 					options.n = true;
 				}
 				try
 				{
-					EvdeFen.Sql.ColumnInfo[] list = this.dataConnection.J(catalog, schema, table, options);
+					EvdeFen.Sql.ColumnInfo[] list = this.dataConnection.Columns(catalog, schema, table, options);
 					columns = new TableColumns(list);
 				}
 				catch (System.Exception ex)
 				{
-					this.dataConnection.ek(ErrorMessages.FullMessage(ex), 1);
+					this.dataConnection.WriteLog(ErrorMessages.FullMessage(ex), 1);
 				}
 			}
 			condition = !AL.HasWildcard(this.schemaPattern, null) || this.schemaPattern == null;
@@ -1273,7 +1273,7 @@ namespace ceo190K {
 
 		private SimpleList<OperationItem> GetPrimaryKeyRows(string catalog, string schema, string table)
 		{
-			TableColumns columns = this.dataConnection.mv(catalog, schema, table);
+			TableColumns columns = this.dataConnection.AllColumns(catalog, schema, table);
 			TableColumns keyColumns = new TableColumns();
 			EvdeFen.Sql.ColumnInfo[] list = columns.A();
 			for (int i = 0; i < list.Length; i++)
@@ -1296,11 +1296,11 @@ namespace ceo190K {
 			{
 				try
 				{
-					foreignKeys = this.dataConnection.P(catalog, schema, table, 2);
+					foreignKeys = this.dataConnection.ForeignKeys(catalog, schema, table, 2);
 				}
 				catch (System.Exception ex)
 				{
-					this.dataConnection.ek(ErrorMessages.FullMessage(ex), 1);
+					this.dataConnection.WriteLog(ErrorMessages.FullMessage(ex), 1);
 				}
 				// Failures are reported and not thrown, so an empty array still produces a valid,
 				// empty result.
@@ -1310,11 +1310,11 @@ namespace ceo190K {
 			{
 				try
 				{
-					foreignKeys = this.dataConnection.P(catalog, schema, table, 1);
+					foreignKeys = this.dataConnection.ForeignKeys(catalog, schema, table, 1);
 				}
 				catch (System.Exception ex)
 				{
-					this.dataConnection.ek(ErrorMessages.FullMessage(ex), 1);
+					this.dataConnection.WriteLog(ErrorMessages.FullMessage(ex), 1);
 				}
 				return ToForeignKeyRows(foreignKeys, "FOREIGNKEY_TYPE_IMPORT");
 			}
@@ -1322,7 +1322,7 @@ namespace ceo190K {
 
 		private SimpleList<OperationItem> GetProcedureRows(string catalog, string schema, string procedure, string procedureType)
 		{
-			ProcedureListing procedures = this.dataConnection.a(catalog, schema, procedure, false);
+			ProcedureListing procedures = this.dataConnection.Procedures(catalog, schema, procedure, false);
 			// The schema pattern read at the start of ExecuteQuery still applies here.
 			// ProcedureName is read without pattern matching and then treated as the pattern.
 			bool condition = !AL.HasWildcard(this.schemaPattern, null) || this.schemaPattern == null;
@@ -1357,7 +1357,7 @@ namespace ceo190K {
 
 		private SimpleList<OperationItem> GetProcedureParameterRows(string catalog, string schema, string procedure, string parameterName)
 		{
-			ProcedureParameterListing procedureParameters = this.dataConnection.ml(catalog, schema, procedure);
+			ProcedureParameterListing procedureParameters = this.dataConnection.ProcedureParameters(catalog, schema, procedure);
 			bool condition = !AL.HasWildcard(this.schemaPattern, null) || this.schemaPattern == null;
 			if (!condition)
 			{
@@ -1428,7 +1428,7 @@ namespace ceo190K {
 			{
 				replicate = EvdeFen.Sql.SqlParser.Parse(query).GetReplicate();
 			}
-			ReplicationJobs status = ReplicationJobs.N(this.dataConnection, this.dataConnection.yZ());
+			ReplicationJobs status = ReplicationJobs.N(this.dataConnection, this.dataConnection.Id());
 			status.I(replicate);
 			while (status.Q())
 			{
@@ -2195,8 +2195,8 @@ namespace ceo190K {
 			}
 			rows.Add(SqlInfoRow("AGGREGATE_FUNCTIONS", aggregateFunctions));
 			rows.Add(SqlInfoRow("COUNT", this.IsSupported("count") ? "YES" : "NO"));
-			rows.Add(SqlInfoRow("IDENTIFIER_QUOTE_OPEN_CHAR", this.dataConnection.eR(EvdeFen.Sql.DbOptions.IdentifierOpenQuote, "[")));
-			rows.Add(SqlInfoRow("IDENTIFIER_QUOTE_CLOSE_CHAR", this.dataConnection.eR(EvdeFen.Sql.DbOptions.IdentifierCloseQuote, "]")));
+			rows.Add(SqlInfoRow("IDENTIFIER_QUOTE_OPEN_CHAR", this.dataConnection.OptionAsString(EvdeFen.Sql.DbOptions.IdentifierOpenQuote, "[")));
+			rows.Add(SqlInfoRow("IDENTIFIER_QUOTE_CLOSE_CHAR", this.dataConnection.OptionAsString(EvdeFen.Sql.DbOptions.IdentifierCloseQuote, "]")));
 			TextBuilder operators = new TextBuilder();
 			condition = GetSupportedOperators() != null;
 			if (condition)
@@ -2270,14 +2270,14 @@ namespace ceo190K {
 				}
 			}
 			rows.Add(SqlInfoRow("SUBQUERIES", this.IsSupported("subqueries") || this.IsSupported("subqueriesfull") ? subqueries : "NO"));
-			rows.Add(SqlInfoRow("STRING_FUNCTIONS", FormatStringFunctions(this.dataConnection.r(EvdeFen.Sql.DbOptions.StringFunctions))));
-			rows.Add(SqlInfoRow("NUMERIC_FUNCTIONS", FormatNumericFunctions(this.dataConnection.r(EvdeFen.Sql.DbOptions.NumericFunctions))));
-			rows.Add(SqlInfoRow("TIMEDATE_FUNCTIONS", FormatTimeDateFunctions(this.dataConnection.r(EvdeFen.Sql.DbOptions.TimeDateFunctions))));
-			rows.Add(SqlInfoRow("REPLICATION_SKIP_TABLES", this.dataConnection.eR(EvdeFen.Sql.DbOptions.ReplicationSkipTables, null)));
-			rows.Add(SqlInfoRow("REPLICATION_TIMECHECK_COLUMNS", this.dataConnection.eR(EvdeFen.Sql.DbOptions.ReplicationTimeCheckColumns, null)));
-			rows.Add(SqlInfoRow("IDENTIFIER_PATTERN", this.dataConnection.eR(EvdeFen.Sql.DbOptions.IdentifierPattern, null)));
-			rows.Add(SqlInfoRow("SUPPORT_TRANSACTION", this.dataConnection.ev(EvdeFen.Sql.DbOptions.SupportTransaction, false) ? "YES" : "NO"));
-			object dialect = this.dataConnection.II(EvdeFen.Sql.DbOptions.Dialect);
+			rows.Add(SqlInfoRow("STRING_FUNCTIONS", FormatStringFunctions(this.dataConnection.OptionAsList(EvdeFen.Sql.DbOptions.StringFunctions))));
+			rows.Add(SqlInfoRow("NUMERIC_FUNCTIONS", FormatNumericFunctions(this.dataConnection.OptionAsList(EvdeFen.Sql.DbOptions.NumericFunctions))));
+			rows.Add(SqlInfoRow("TIMEDATE_FUNCTIONS", FormatTimeDateFunctions(this.dataConnection.OptionAsList(EvdeFen.Sql.DbOptions.TimeDateFunctions))));
+			rows.Add(SqlInfoRow("REPLICATION_SKIP_TABLES", this.dataConnection.OptionAsString(EvdeFen.Sql.DbOptions.ReplicationSkipTables, null)));
+			rows.Add(SqlInfoRow("REPLICATION_TIMECHECK_COLUMNS", this.dataConnection.OptionAsString(EvdeFen.Sql.DbOptions.ReplicationTimeCheckColumns, null)));
+			rows.Add(SqlInfoRow("IDENTIFIER_PATTERN", this.dataConnection.OptionAsString(EvdeFen.Sql.DbOptions.IdentifierPattern, null)));
+			rows.Add(SqlInfoRow("SUPPORT_TRANSACTION", this.dataConnection.OptionAsBoolean(EvdeFen.Sql.DbOptions.SupportTransaction, false) ? "YES" : "NO"));
+			object dialect = this.dataConnection.OptionAsObject(EvdeFen.Sql.DbOptions.Dialect);
 			// A dialect given as a Dialect object is not listed, and only other values are cast to
 			// string.
 			condition = dialect != null && !(dialect is EvdeFen.Sql.Dialect);
@@ -2285,13 +2285,13 @@ namespace ceo190K {
 			{
 				rows.Add(SqlInfoRow("DIALECT", (string)dialect));
 			}
-			rows.Add(SqlInfoRow("KEY_PROPERTIES", this.dataConnection.eR(EvdeFen.Sql.DbOptions.KeyProperties, null)));
-			rows.Add(SqlInfoRow("SUPPORTS_MULTIPLE_SCHEMAS", this.dataConnection.ev(EvdeFen.Sql.DbOptions.SupportsMultipleSchemas, false) ? "YES" : "NO"));
-			rows.Add(SqlInfoRow("SUPPORTS_MULTIPLE_CATALOGS", this.dataConnection.ev(EvdeFen.Sql.DbOptions.SupportsMultipleCatalogs, false) ? "YES" : "NO"));
+			rows.Add(SqlInfoRow("KEY_PROPERTIES", this.dataConnection.OptionAsString(EvdeFen.Sql.DbOptions.KeyProperties, null)));
+			rows.Add(SqlInfoRow("SUPPORTS_MULTIPLE_SCHEMAS", this.dataConnection.OptionAsBoolean(EvdeFen.Sql.DbOptions.SupportsMultipleSchemas, false) ? "YES" : "NO"));
+			rows.Add(SqlInfoRow("SUPPORTS_MULTIPLE_CATALOGS", this.dataConnection.OptionAsBoolean(EvdeFen.Sql.DbOptions.SupportsMultipleCatalogs, false) ? "YES" : "NO"));
 			rows.Add(SqlInfoRow("DataSyncVersion".ToUpper(), ProviderInfo.T("DataSyncVersion")));
 			rows.Add(SqlInfoRow("DataSyncCategory".ToUpper(), ProviderInfo.T("DataSyncCategory")));
 			rows.Add(SqlInfoRow("SUPPORTSENHANCEDSQL", SupportsEnhancedSql(connection) ? "true" : "false"));
-			rows.Add(SqlInfoRow("SUPPORTS_BATCH_OPERATIONS", this.dataConnection.IV("bulkinsert") || this.dataConnection.IV("bulkupdate") || this.dataConnection.IV("bulkdelete") ? "YES" : "NO"));
+			rows.Add(SqlInfoRow("SUPPORTS_BATCH_OPERATIONS", this.dataConnection.HasCapability("bulkinsert") || this.dataConnection.HasCapability("bulkupdate") || this.dataConnection.HasCapability("bulkdelete") ? "YES" : "NO"));
 			rows.Add(SqlInfoRow("SQL_CAP", GetSqlCapabilities()));
 			rows.Add(SqlInfoRow("PREFERRED_CACHE_OPTIONS", (string)this.dataConnection.GetDbOption(EvdeFen.Sql.DbOptions.PreferredCacheOptions)));
 			rows.Add(SqlInfoRow("ENABLE_EF_ADVANCED_QUERY", ExchangeProviderConfig.G.GetConfigAsBoolean(EvdeFen.Sql.DbOptions.EnableEFAdvancedQuery, false) ? "YES" : "NO"));
@@ -2350,7 +2350,7 @@ namespace ceo190K {
 		private static bool SupportsEnhancedSql(ExchangeDataConnection connection)
 		{
 			bool supported = false;
-			EvdeFen.Sql.IDataAccess access = connection.iO();
+			EvdeFen.Sql.IDataAccess access = connection.DataAccessChain();
 			while (access != null)
 			{
 				bool condition = access is EnhancedDataAccess;
@@ -2467,7 +2467,7 @@ namespace ceo190K {
 
 		private bool IsSupported(string capability)
 		{
-			return this.dataConnection.IV(capability);
+			return this.dataConnection.HasCapability(capability);
 		}
 
 		private static string GetSqlCapabilities()

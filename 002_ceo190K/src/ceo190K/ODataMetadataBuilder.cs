@@ -16,19 +16,19 @@ namespace ceo190K {
             }
 
             resultColumns.Clear();
-            bool allowResourceUrl = ddd.eP("AllowResourceUrl", false);
+            bool allowResourceUrl = ddd.BoolProperty("AllowResourceUrl", false);
             if (this.includeLinkedColumns) {
-                this.includeLinkedColumns = ddd.eP("IncludeLinkedColumns", this.includeLinkedColumns);
+                this.includeLinkedColumns = ddd.BoolProperty("IncludeLinkedColumns", this.includeLinkedColumns);
             }
 
             w.SetAttribute("allowresourceurl", allowResourceUrl ? "true" : "false");
             TableInfo tableInfo = null;
-            navigationPropertiesAsViews = ddd.eP("NavigationPropertiesAsViews", navigationPropertiesAsViews);
-            this.supportsExpand = ddd.eP("SupportsExpand", this.supportsExpand);
+            navigationPropertiesAsViews = ddd.BoolProperty("NavigationPropertiesAsViews", navigationPropertiesAsViews);
+            this.supportsExpand = ddd.BoolProperty("SupportsExpand", this.supportsExpand);
             // A second, differently spelled property key is read only when the first setting left
             // views off.
             if (!navigationPropertiesAsViews) {
-                navigationPropertiesAsViews = ddd.eP("NavigationProperitesAsViews", false);
+                navigationPropertiesAsViews = ddd.BoolProperty("NavigationProperitesAsViews", false);
             }
 
             // Table info is fetched only when a table is named and either views or resource URLs
@@ -262,7 +262,7 @@ namespace ceo190K {
         }
 
         protected internal virtual void AddNavigationViews(EdmModel metadata, OperationContext connection) {
-            bool useSimpleNames = ddd.eP("UseSimpleNames", false);
+            bool useSimpleNames = ddd.BoolProperty("UseSimpleNames", false);
             foreach (EdmSchema root in metadata.U) {
                 foreach (EdmEntitySet link in root.O) {
                     foreach (EdmNavigationProperty navProperty in link.b.U) {
@@ -901,7 +901,7 @@ namespace ceo190K {
 
         private string Describe(string description) {
             // Descriptions are left null unless NullDescriptions is set to false.
-            return ddd.eP("NullDescriptions", true) ? null : description;
+            return ddd.BoolProperty("NullDescriptions", true) ? null : description;
         }
 
         public string c() {

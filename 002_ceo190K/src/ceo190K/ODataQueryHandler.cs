@@ -12,18 +12,18 @@ namespace ceo190K {
                 ddq = new ODataQueryTranslator();
             if (AL.IsNullOrEmpty(X))
                 X = w.GetAttribute("url");
-            dea = ddd.eP("SupportsFormulas", dea);
-            ddq.PF(ddd.eP("UseGMT", false));
-            ddq.PQ(ddd.eP("convertdatetimetogmt", false) || ddd.eP("ConvertToGMT", false));
+            dea = ddd.BoolProperty("SupportsFormulas", dea);
+            ddq.PF(ddd.BoolProperty("UseGMT", false));
+            ddq.PQ(ddd.BoolProperty("convertdatetimetogmt", false) || ddd.BoolProperty("ConvertToGMT", false));
             ddq.L(f());
             ddq.E(I());
             ddq.G(base.Q());
             ddq.PP(ddg);
             ddq.Pc(dea);
             ddq.Pm(ddj);
-            ddq.Pd(ddd.eP("SupportsGetOnPKFilter", true));
+            ddq.Pd(ddd.BoolProperty("SupportsGetOnPKFilter", true));
             if (!ddx)
-                ddx = ddd.eP("UseClientSidePaging", false);
+                ddx = ddd.BoolProperty("UseClientSidePaging", false);
             bool isNavigation = false;
             parser = (SqlParser)h.GetObject("query");
             TableInfo table = QueryHelpers.FindTable(h, parser.GetSelect().GetTableName(), true);

@@ -56,7 +56,7 @@ namespace ceo190K {
 				}
 			}
 
-			convertToGmt = ddd.eP("convertdatetimetogmt", false) ? ddd.eP("convertdatetimetogmt", false) : ddd.eP("ConvertToGMT", false);
+			convertToGmt = ddd.BoolProperty("convertdatetimetogmt", false) ? ddd.BoolProperty("convertdatetimetogmt", false) : ddd.BoolProperty("ConvertToGMT", false);
 			version = W();
 			w.SetAttribute("odataversion", W().ToString().Replace(',', '.'));
 			T(w, QueryHelpers.FindTable(context, fromTable, false));

@@ -5,7 +5,7 @@ namespace ceo190K {
 			K(context);
 		}
 		public void K(OperationContext context) {
-			bool allowResourceUrl = ddd.eP("AllowResourceUrl", false);
+			bool allowResourceUrl = ddd.BoolProperty("AllowResourceUrl", false);
 			w.SetAttribute("allowresourceurl", allowResourceUrl.ToString());
 			w.SetAttribute("addHeadersToOutput", "true");
 			bool check = !ddl || !AL.IsNullOrEmpty(ddd.GetConnectionProperty("_sapcsrftoken"));

@@ -153,7 +153,7 @@ namespace System.Data.CData.Exchange {
 				// Removing the last log handler also clears the handler on an existing data
 				// connection.
 				if (r == null && w != null) {
-					w.u(null);
+					w.SetLog(null);
 				}
 			} 
 		}
@@ -259,7 +259,7 @@ namespace System.Data.CData.Exchange {
 		
 		public override int ConnectionTimeout {
 			get {
-				return DataConnection.bR();
+				return DataConnection.Timeout();
 			}
 		}
 	
@@ -299,7 +299,7 @@ namespace System.Data.CData.Exchange {
 		public override System.Data.ConnectionState State {
 			get {
 				// No data connection yet counts as Closed.
-				if (w == null || !w.E()) {
+				if (w == null || !w.IsOpen()) {
 					return ConnectionState.Closed;
 				}
 				return ConnectionState.Open;
@@ -324,8 +324,8 @@ namespace System.Data.CData.Exchange {
 					}
 
 					// The isolation level is passed as its integer enum value.
-					w.W((int) isolationLevel);
-					w.f();
+					w.SetIsolationLevel((int) isolationLevel);
+					w.BeginTransaction();
 				}
 				catch (Exception ex) {
 					throw ProviderException.L(ex);
@@ -409,7 +409,7 @@ namespace System.Data.CData.Exchange {
 			InitializeProperties();
 			// Properties must be loaded into avo before avo is handed to the new data connection.
 			w = new Nu(ProviderInfo.s);
-			w.S(avo);
+			w.SetProperties(avo);
 		}
 		internal override void o() {
 			// Runs at most once per instance. If the constructor already accepted an OEM key or an
@@ -523,10 +523,10 @@ namespace System.Data.CData.Exchange {
 		public void SetSchemaDefinition(ISchemaDefinition schemaDefinition) {
 			if (schemaDefinition == null) {
 				// Passing null clears any schema definition set earlier.
-				DataConnection.Y(null);
+				DataConnection.SetSchemaDefinition(null);
 			}
 			else {
-				DataConnection.Y(new SchemaDefinitionAdapter(schemaDefinition));
+				DataConnection.SetSchemaDefinition(new SchemaDefinitionAdapter(schemaDefinition));
 			}
 		}
 
