@@ -4,15 +4,15 @@ using EvdeFen.Sql;
 
 namespace ceo190K {
 	/// <summary>A value of the query planner: whether it is null (Fc) and how it compares with another (Fi).</summary>
-	internal interface Idr {
+	internal interface IPlannerValue {
 		bool Fc();
-		int Fi(Idr other);
+		int Fi(IPlannerValue other);
 	}
 
 	/// <summary>A planner element that gives its column (td) and the expressions it holds (FJ).</summary>
-	internal interface INE : Idr {
+	internal interface IPlannerElement : IPlannerValue {
 		ColumnInfo td(int ordinal, int index);
-		Idj[] FJ();
+		IPlannerExpression[] FJ();
 	}
 
 	/// <summary>
@@ -20,11 +20,11 @@ namespace ceo190K {
 	/// (Fn) or reduced (Fl) in one, whether its owner is a where (Fw), a distinct (Fd) or expands
 	/// (FM) part, and its name (FU).
 	/// </summary>
-	internal interface Idj {
+	internal interface IPlannerExpression {
 		bool Fb();
-		void Fq(INL context);
-		Idr Fn(INs context);
-		Idr Fl(INs context);
+		void Fq(IPlannerPrepareContext context);
+		IPlannerValue Fn(IPlannerCopyContext context);
+		IPlannerValue Fl(IPlannerCopyContext context);
 		bool Fw();
 		bool Fd();
 		bool FM();
@@ -32,52 +32,52 @@ namespace ceo190K {
 	}
 
 	/// <summary>Whether an element stands for a value.</summary>
-	internal interface Idt {
+	internal interface IValueMatcher {
 		bool Fy(object value);
 	}
 
 	/// <summary>A list of values: FR adds, Get reads one, bc counts.</summary>
-	internal interface INm : Idr {
-		void FR(Idr item);
-		Idr Get(int index);
+	internal interface IPlannerValueList : IPlannerValue {
+		void FR(IPlannerValue item);
+		IPlannerValue Get(int index);
 		int bc();
 	}
 
 	/// <summary>A row of values.</summary>
-	internal interface INH : IEnumerable<Idr> {
+	internal interface IPlannerRow : IEnumerable<IPlannerValue> {
 	}
 
 	/// <summary>The rows of a result: hn lists them, hy selects one, hd drops the selected.</summary>
-	internal interface IPq {
-		IEnumerable<INH> hn();
-		IPq hy(INH row);
+	internal interface IPlannerRows {
+		IEnumerable<IPlannerRow> hn();
+		IPlannerRows hy(IPlannerRow row);
 		void hd();
 	}
 
 	/// <summary>A value that expands into rows: hk of them, hw gives the one of a row, hz says that row is dropped.</summary>
-	internal interface ICA {
+	internal interface IExpandingValue {
 		int hk();
-		Idr hw(int row);
+		IPlannerValue hw(int row);
 		bool hz();
 	}
 
 	/// <summary>An element that makes its list expand.</summary>
-	internal interface IHH {
+	internal interface IExpandingElement {
 	}
 
 	/// <summary>The context a planner expression is copied or reduced in.</summary>
-	internal interface INs {
+	internal interface IPlannerCopyContext {
 	}
 
 	/// <summary>The context a planner expression is prepared in.</summary>
-	internal interface INL {
+	internal interface IPlannerPrepareContext {
 	}
 
 	/// <summary>
 	/// A constant of the planner: its value (Fe) and text; it is null when its value is; two
 	/// constants compare by value. Y is the unknown (null) constant.
 	/// </summary>
-	internal class PlannerConstant : Idr {
+	internal class PlannerConstant : IPlannerValue {
 		private readonly object value;
 		private readonly string text;
 
@@ -90,11 +90,11 @@ namespace ceo190K {
 
 		public object Fe() { return value; }
 
-		public virtual Idr bF() { return new PlannerConstant(value, text); }
+		public virtual IPlannerValue bF() { return new PlannerConstant(value, text); }
 
 		public bool Fc() { return value == null; }
 
-		public int Fi(Idr other) {
+		public int Fi(IPlannerValue other) {
 			PlannerConstant constant = other as PlannerConstant;
 			if (constant == null) {
 				return other == null ? int.MaxValue : GetHashCode() - other.GetHashCode();
@@ -110,33 +110,33 @@ namespace ceo190K {
 	}
 
 	/// <summary>The list base of the planner's value lists: its id, FR adds a value, bc counts.</summary>
-	internal class INu : SimpleList<Idr> {
+	internal class PlannerListBase : SimpleList<IPlannerValue> {
 		protected readonly int id;
 
-		public INu(int id) { this.id = id; }
+		public PlannerListBase(int id) { this.id = id; }
 
-		public virtual void FR(Idr item) { Add(item); }
+		public virtual void FR(IPlannerValue item) { Add(item); }
 
 		public int bc() { return Count; }
 	}
 
 	/// <summary>The planner's type table: vv the value kinds, L the list kind, whose data type G gives (13, as a list column is typed).</summary>
-	internal sealed class Idq {
-		public static readonly Idq vv = new Idq();
-		public readonly Idp L = new Idp(13);
+	internal sealed class PlannerTypeTable {
+		public static readonly PlannerTypeTable vv = new PlannerTypeTable();
+		public readonly PlannerDataType L = new PlannerDataType(13);
 	}
 
-	internal sealed class Idp {
+	internal sealed class PlannerDataType {
 		private readonly int code;
-		public Idp(int code) { this.code = code; }
+		public PlannerDataType(int code) { this.code = code; }
 		public int G() { return code; }
 	}
 
 	/// <summary>Whether two expressions hold the same values (lists: the same count, each pair comparing equal).</summary>
-	internal static class Idz {
-		public static bool j(Idj first, Idj second) {
-			INm a = first as INm;
-			INm b = second as INm;
+	internal static class PlannerValueEquality {
+		public static bool j(IPlannerExpression first, IPlannerExpression second) {
+			IPlannerValueList a = first as IPlannerValueList;
+			IPlannerValueList b = second as IPlannerValueList;
 			if (a == null || b == null) {
 				return ReferenceEquals(first, second);
 			}

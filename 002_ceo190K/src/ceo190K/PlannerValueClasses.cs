@@ -6,7 +6,7 @@ namespace ceo190K
 {
 	internal class TruthValue : PlannerConstant
 	{
-		public static TruthValue j(Idr left, Idr right)
+		public static TruthValue j(IPlannerValue left, IPlannerValue right)
 		{
 			TruthValue result;
 			// Conjunction: if either side is K the result is K; both must be P to give P; every
@@ -26,7 +26,7 @@ namespace ceo190K
 			return result;
 		}
 
-		public static TruthValue r(Idr left, Idr right)
+		public static TruthValue r(IPlannerValue left, IPlannerValue right)
 		{
 			TruthValue result;
 			// Disjunction: both sides must be K to give K; either side P gives P; otherwise g.
@@ -58,7 +58,7 @@ namespace ceo190K
 			return (this.Fe() == null) ? PlannerConstant.Y.ToString() : base.ToString();
 		}
 
-		public override Idr bF()
+		public override IPlannerValue bF()
 		{
 			// Produces a new instance with the same state, not one of the shared static values.
 			return (this.Fe() == null) ? new TruthValue() : new TruthValue((bool)this.Fe());
@@ -78,14 +78,14 @@ namespace ceo190K
 		public static TruthValue g = new TruthValue();
 	}
 
-	internal abstract class INP : INu, INE, Idj, Idt, INm, IList<Idr>, ICollection<Idr>, IEnumerable<Idr>, IEnumerable, Idr
+	internal abstract class PlannerValueList : PlannerListBase, IPlannerElement, IPlannerExpression, IValueMatcher, IPlannerValueList, IList<IPlannerValue>, ICollection<IPlannerValue>, IEnumerable<IPlannerValue>, IEnumerable, IPlannerValue
 	{
-		public static INY Y(bool ignoreSize, string name, Idj owner, int[] weights, int[] nullWeights)
+		public static ExpandingValueList Y(bool ignoreSize, string name, IPlannerExpression owner, int[] weights, int[] nullWeights)
 		{
-			return new INY(ignoreSize, name, owner, weights, nullWeights);
+			return new ExpandingValueList(ignoreSize, name, owner, weights, nullWeights);
 		}
 
-		protected INP(string name, Idj owner, bool ignoreSize, int[] weights, int[] nullWeights) : base(INP.counter++)
+		protected PlannerValueList(string name, IPlannerExpression owner, bool ignoreSize, int[] weights, int[] nullWeights) : base(PlannerValueList.counter++)
 		{
 			this.owner = owner;
 			this.ignoreSize = ignoreSize;
@@ -94,7 +94,7 @@ namespace ceo190K
 			this.nullWeights = nullWeights;
 		}
 
-		protected INP(string name, Idj owner) : this(name, owner, false, null, null)
+		protected PlannerValueList(string name, IPlannerExpression owner) : this(name, owner, false, null, null)
 		{
 		}
 
@@ -153,12 +153,12 @@ namespace ceo190K
 			}
 			else
 			{
-				using (ICursor<INE> itE = this.FF().GetCursor())
+				using (ICursor<IPlannerElement> itE = this.FF().GetCursor())
 				{
 					while (itE.MoveNext())
 					{
-						INE ine = itE.Current;
-						if (((Idt)ine).Fy(value))
+						IPlannerElement ine = itE.Current;
+						if (((IValueMatcher)ine).Fy(value))
 						{
 							return true;
 						}
@@ -193,12 +193,12 @@ namespace ceo190K
 			return result;
 		}
 
-		public Idj Fy()
+		public IPlannerExpression Fy()
 		{
 			return this.owner;
 		}
 
-		public virtual void tw(INE oldItem, INE newItem)
+		public virtual void tw(IPlannerElement oldItem, IPlannerElement newItem)
 		{
 			if (oldItem == null)
 			{
@@ -207,11 +207,11 @@ namespace ceo190K
 			else
 			{
 				int num = 0;
-				using (ICursor<Idr> itE = this.GetCursor())
+				using (ICursor<IPlannerValue> itE = this.GetCursor())
 				{
 					while (itE.MoveNext())
 					{
-						Idr item = itE.Current;
+						IPlannerValue item = itE.Current;
 						// Items are matched by reference, and the replacement is inserted at the
 						// index where the old item stood; a null old item appends instead.
 						if ((object)item == oldItem)
@@ -228,11 +228,11 @@ namespace ceo190K
 
 		public bool Fb()
 		{
-			using (ICursor<Idr> itE = this.GetCursor())
+			using (ICursor<IPlannerValue> itE = this.GetCursor())
 			{
 				while (itE.MoveNext())
 				{
-					if (!((Idj)itE.Current).Fb())
+					if (!((IPlannerExpression)itE.Current).Fb())
 					{
 						return false;
 					}
@@ -276,58 +276,58 @@ namespace ceo190K
 			return this.Fy() != null && this.Fy().FM();
 		}
 
-		public virtual void FF(IPq rows)
+		public virtual void FF(IPlannerRows rows)
 		{
 		}
 
-		public void Fq(INL context)
+		public void Fq(IPlannerPrepareContext context)
 		{
 			// Missing or short weight arrays are padded with 1 up to the element count, so
 			// unweighted positions keep the raw difference. Example: weights {4} on three elements
 			// become {4, 1, 1}.
 			this.weights = this.PadWithOnes(this.weights);
 			this.nullWeights = this.PadWithOnes(this.nullWeights);
-			using (ICursor<Idr> itE = this.GetCursor())
+			using (ICursor<IPlannerValue> itE = this.GetCursor())
 			{
 				while (itE.MoveNext())
 				{
-					INE ine = (INE)itE.Current;
-					((Idj)ine).Fq(context);
+					IPlannerElement ine = (IPlannerElement)itE.Current;
+					((IPlannerExpression)ine).Fq(context);
 				}
 			}
 		}
 
-		public Idr Fn(INs context)
+		public IPlannerValue Fn(IPlannerCopyContext context)
 		{
 			// The copy keeps the size rule and weight arrays but has no owner.
-			INm inm = INP.Y(this.ignoreSize, this.name, null, this.weights, this.nullWeights);
-			using (ICursor<Idr> itE = this.GetCursor())
+			IPlannerValueList inm = PlannerValueList.Y(this.ignoreSize, this.name, null, this.weights, this.nullWeights);
+			using (ICursor<IPlannerValue> itE = this.GetCursor())
 			{
 				while (itE.MoveNext())
 				{
-					INE ine = (INE)itE.Current;
-					Idr idr = ((Idj)ine).Fn(context);
+					IPlannerElement ine = (IPlannerElement)itE.Current;
+					IPlannerValue idr = ((IPlannerExpression)ine).Fn(context);
 					inm.FR(idr);
 				}
 			}
 			return inm;
 		}
 
-		public Idr Fl(INs context)
+		public IPlannerValue Fl(IPlannerCopyContext context)
 		{
 			return this;
 		}
 
-		public Idr N(INs context)
+		public IPlannerValue N(IPlannerCopyContext context)
 		{
 			// Unlike Fn, this copy never ignores size and is built from each element's Fl result.
-			INm inm = INP.Y(false, this.name, null, this.weights, this.nullWeights);
-			using (ICursor<Idr> itE = this.GetCursor())
+			IPlannerValueList inm = PlannerValueList.Y(false, this.name, null, this.weights, this.nullWeights);
+			using (ICursor<IPlannerValue> itE = this.GetCursor())
 			{
 				while (itE.MoveNext())
 				{
-					INE ine = (INE)itE.Current;
-					inm.FR(((Idj)ine).Fl(context));
+					IPlannerElement ine = (IPlannerElement)itE.Current;
+					inm.FR(((IPlannerExpression)ine).Fl(context));
 				}
 			}
 			return inm;
@@ -343,7 +343,7 @@ namespace ceo190K
 
 		public bool Fc()
 		{
-			using (ICursor<Idr> itE = this.GetCursor())
+			using (ICursor<IPlannerValue> itE = this.GetCursor())
 			{
 				while (itE.MoveNext())
 				{
@@ -356,14 +356,14 @@ namespace ceo190K
 			return true;
 		}
 
-		public int Fi(Idr other)
+		public int Fi(IPlannerValue other)
 		{
 			// A null other sorts as greatest; otherwise hash codes are subtracted, which can
 			// overflow for large hash values.
 			return (other == null) ? int.MaxValue : (this.GetHashCode() - other.GetHashCode());
 		}
 
-		public int Fz(INm other)
+		public int Fz(IPlannerValueList other)
 		{
 			int result;
 			if (other == null)
@@ -379,8 +379,8 @@ namespace ceo190K
 				// Positions are read from both lists up to the shorter list's length.
 				for (int i = 0; i < this.Size() && i < other.bc(); i++)
 				{
-					Idr idr = this.Get(i);
-					Idr y = other.Get(i);
+					IPlannerValue idr = this.Get(i);
+					IPlannerValue y = other.Get(i);
 					// Element comparison stops at the first differing position. The difference is
 					// scaled by that position's weight, and again by its null weight when either
 					// side reports Fc. Example: difference 3, weight 2, null weight 5 gives 30.
@@ -406,7 +406,7 @@ namespace ceo190K
 
 		public int Ft()
 		{
-			return Idq.vv.L.G();
+			return PlannerTypeTable.vv.L.G();
 		}
 
 		public int Fi()
@@ -414,14 +414,14 @@ namespace ceo190K
 			return -99;
 		}
 
-		public SimpleList<INE> FF()
+		public SimpleList<IPlannerElement> FF()
 		{
-			SimpleList<INE> inb = new SimpleList<INE>();
-			using (ICursor<Idr> itE = this.GetCursor())
+			SimpleList<IPlannerElement> inb = new SimpleList<IPlannerElement>();
+			using (ICursor<IPlannerValue> itE = this.GetCursor())
 			{
 				while (itE.MoveNext())
 				{
-					inb.Add((INE)itE.Current);
+					inb.Add((IPlannerElement)itE.Current);
 				}
 			}
 			return inb;
@@ -461,7 +461,7 @@ namespace ceo190K
 			EvdeFen.Sql.ColumnInfo result;
 			if (index >= 0 && index < this.Size())
 			{
-				result = ((INE)this.Get(index)).td(ordinal, 0);
+				result = ((IPlannerElement)this.Get(index)).td(ordinal, 0);
 			}
 			else
 			{
@@ -480,33 +480,33 @@ namespace ceo190K
 			return this.name;
 		}
 
-		public Idj[] FJ()
+		public IPlannerExpression[] FJ()
 		{
-			SimpleList<Idj> inb = new SimpleList<Idj>();
-			using (ICursor<INE> itE = this.FF().GetCursor())
+			SimpleList<IPlannerExpression> inb = new SimpleList<IPlannerExpression>();
+			using (ICursor<IPlannerElement> itE = this.FF().GetCursor())
 			{
 				while (itE.MoveNext())
 				{
-					INE ine = itE.Current;
-					foreach (Idj item in ine.FJ())
+					IPlannerElement ine = itE.Current;
+					foreach (IPlannerExpression item in ine.FJ())
 					{
 						inb.Add(item);
 					}
 				}
 			}
-			return inb.ToArray(typeof(Idj));
+			return inb.ToArray(typeof(IPlannerExpression));
 		}
 
-		public bool Fw(Idj other)
+		public bool Fw(IPlannerExpression other)
 		{
-			return AL.EqualsIgnoreCase(this.FU(), other.FU()) && Idz.j(this, other);
+			return AL.EqualsIgnoreCase(this.FU(), other.FU()) && PlannerValueEquality.j(this, other);
 		}
 
-		public void Fd(Idr value)
+		public void Fd(IPlannerValue value)
 		{
 		}
 
-		public Idr FP()
+		public IPlannerValue FP()
 		{
 			return null;
 		}
@@ -527,11 +527,11 @@ namespace ceo190K
 			this.nullWeights = nullWeights;
 		}
 
-		public virtual void bO(IPq rows)
+		public virtual void bO(IPlannerRows rows)
 		{
 		}
 
-		private Idj owner;
+		private IPlannerExpression owner;
 
 		private bool ignoreSize;
 
@@ -546,42 +546,42 @@ namespace ceo190K
 		private static int counter = 0;
 	}
 
-	internal sealed class INC : INP
+	internal sealed class FunctionValueList : PlannerValueList
 	{
-		public INC(string name, Idj owner) : base(name, owner)
+		public FunctionValueList(string name, IPlannerExpression owner) : base(name, owner)
 		{
 		}
 
 		public static string y = "VALUEOFFUNC";
 	}
 
-	internal sealed class INX : INP
+	internal sealed class SimpleValueList : PlannerValueList
 	{
-		public INX(string name, Idj owner) : base(name, owner)
+		public SimpleValueList(string name, IPlannerExpression owner) : base(name, owner)
 		{
 		}
 	}
 
-	internal class INY : INP, INH, INm, IList<Idr>, ICollection<Idr>, IEnumerable<Idr>, IEnumerable, Idr
+	internal class ExpandingValueList : PlannerValueList, IPlannerRow, IPlannerValueList, IList<IPlannerValue>, ICollection<IPlannerValue>, IEnumerable<IPlannerValue>, IEnumerable, IPlannerValue
 	{
-		public INY(bool ignoreSize, string name, Idj owner, int[] weights, int[] nullWeights) : base(name, owner, ignoreSize, weights, nullWeights)
+		public ExpandingValueList(bool ignoreSize, string name, IPlannerExpression owner, int[] weights, int[] nullWeights) : base(name, owner, ignoreSize, weights, nullWeights)
 		{
 		}
 
-		protected INY(string name, Idj owner) : base(name, owner)
+		protected ExpandingValueList(string name, IPlannerExpression owner) : base(name, owner)
 		{
 		}
 
-		public override void FR(Idr item)
+		public override void FR(IPlannerValue item)
 		{
 			base.FR(item);
-			if (item is ICA)
+			if (item is IExpandingValue)
 			{
-				// Adding an ICA item marks the list as expanding, and the row count becomes the
+				// Adding an IExpandingValue item marks the list as expanding, and the row count becomes the
 				// largest hk value among such items, so shorter items are asked for rows past
 				// their own count.
 				this.expands = true;
-				int num = ((ICA)item).hk();
+				int num = ((IExpandingValue)item).hk();
 				if (this.rowCount < num)
 				{
 					this.rowCount = num;
@@ -589,12 +589,12 @@ namespace ceo190K
 			}
 		}
 
-		public override void tw(INE oldItem, INE newItem)
+		public override void tw(IPlannerElement oldItem, IPlannerElement newItem)
 		{
 			base.tw(oldItem, newItem);
-			// A replacement that is IHH also switches the list to expanding; expansion is never
+			// A replacement that is IExpandingElement also switches the list to expanding; expansion is never
 			// switched off here.
-			this.expands = (this.expands || newItem is IHH);
+			this.expands = (this.expands || newItem is IExpandingElement);
 		}
 
 		public override bool FM()
@@ -602,7 +602,7 @@ namespace ceo190K
 			return this.expands;
 		}
 
-		public INH be(bool restart)
+		public IPlannerRow be(bool restart)
 		{
 			if (!this.FM())
 			{
@@ -620,8 +620,8 @@ namespace ceo190K
 			// does not expand, restart returns the list itself once and any later call returns
 			// null.
 			bool flag = this.rowCount > 1;
-			INY iny = flag ? INP.Y(this.x(), this.FU(), this.Fy(), this.r(), this.I()) : this;
-			INY result;
+			ExpandingValueList iny = flag ? PlannerValueList.Y(this.x(), this.FU(), this.Fy(), this.r(), this.I()) : this;
+			ExpandingValueList result;
 			// A fresh row object is built only when more than one row exists; with a single row
 			// the list itself is returned unchanged, so expanded items are not substituted into
 			// it.
@@ -632,15 +632,15 @@ namespace ceo190K
 				{
 					result.Clear();
 				}
-				using (ICursor<Idr> itE = this.GetCursor())
+				using (ICursor<IPlannerValue> itE = this.GetCursor())
 				{
 					while (itE.MoveNext())
 					{
-						Idr idr = itE.Current;
-						Idr idr2 = idr;
-						if (idr is ICA)
+						IPlannerValue idr = itE.Current;
+						IPlannerValue idr2 = idr;
+						if (idr is IExpandingValue)
 						{
-							ICA ica = (ICA)idr;
+							IExpandingValue ica = (IExpandingValue)idr;
 							idr2 = ica.hw(this.currentRow);
 							// When an expanding item reports hz for the current row, the whole row
 							// is dropped and the loop advances to the next row; null is returned
@@ -663,23 +663,23 @@ namespace ceo190K
 			return result;
 		}
 
-		public override void bO(IPq rows)
+		public override void bO(IPlannerRows rows)
 		{
 			if (rows != null && this.FM())
 			{
-				using (IEnumerator<INH> enumerator = rows.hn().GetEnumerator())
+				using (IEnumerator<IPlannerRow> enumerator = rows.hn().GetEnumerator())
 				{
 					while (enumerator.MoveNext())
 					{
-						INH inh = enumerator.Current;
-						using (IEnumerator<Idr> enumerator2 = inh.GetEnumerator())
+						IPlannerRow inh = enumerator.Current;
+						using (IEnumerator<IPlannerValue> enumerator2 = inh.GetEnumerator())
 						{
 							while (enumerator2.MoveNext())
 							{
-								Idr idr = enumerator2.Current;
+								IPlannerValue idr = enumerator2.Current;
 								// Any row containing an item that reports hz is passed to hd, and
 								// scanning that row stops at the first such item.
-								if (idr is ICA && ((ICA)idr).hz())
+								if (idr is IExpandingValue && ((IExpandingValue)idr).hz())
 								{
 									rows.hy(inh).hd();
 									break;
