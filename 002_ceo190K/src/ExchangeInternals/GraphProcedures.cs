@@ -96,7 +96,7 @@ namespace ceo190K {
 			dcy.Publish();
 		}
 
-		public string c() {
+		public string Describe() {
 			return "";
 		}
 	}
@@ -144,7 +144,7 @@ namespace ceo190K {
 			}
 		}
 
-		public string c() {
+		public string Describe() {
 			return "<mirorel:info desc='Lists the Graph tables.'><output name='TableName' desc='The name of the table.' /></mirorel:info>";
 		}
 	}
@@ -178,7 +178,7 @@ namespace ceo190K {
 			return outputs;
 		}
 
-		public string c() {
+		public string Describe() {
 			return "<mirorel:info desc='Gets the OAuth access token for Graph.'><output name='OAuthAccessToken' desc='The access token.' /></mirorel:info>";
 		}
 	}
@@ -190,7 +190,7 @@ namespace ceo190K {
 			new AzureADOAuthFlow("https://graph.microsoft.com/", outputs).r(context, outputs);
 		}
 
-		public string c() {
+		public string Describe() {
 			return "<mirorel:info desc='Gets the OAuth authorization URL for Graph.'><output name='URL' desc='The URL to send the user to.' /></mirorel:info>";
 		}
 	}
@@ -202,7 +202,7 @@ namespace ceo190K {
 			new AzureADOAuthFlow("https://graph.microsoft.com/", outputs).Q(context, outputs);
 		}
 
-		public string c() {
+		public string Describe() {
 			return "<mirorel:info desc='Gets the admin consent for Graph.'></mirorel:info>";
 		}
 	}

@@ -116,10 +116,10 @@ namespace ceo190K {
 		}
 	}
 
-	/// <summary>An operation: Run runs it on a context, c describes its inputs and outputs.</summary>
+	/// <summary>An operation: Run runs it on a context, Describe describes its inputs and outputs.</summary>
 	internal interface IOperation {
 		void Run(OperationContext context);
-		string c();
+		string Describe();
 	}
 
 	/// <summary>Receives each item an operation publishes.</summary>

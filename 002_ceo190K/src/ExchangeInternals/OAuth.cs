@@ -63,7 +63,7 @@ namespace ceo190K {
 			query.Append(Uri.EscapeDataString(name)).Append('=').Append(Uri.EscapeDataString(value));
 		}
 
-		public string c() {
+		public string Describe() {
 			return "<mirorel:info desc='Builds the OAuth authorization URL.'><output name='URL' desc='The URL to send the user to.' /></mirorel:info>";
 		}
 	}
@@ -133,7 +133,7 @@ namespace ceo190K {
 			context.Publish();
 		}
 
-		public string c() {
+		public string Describe() {
 			return "<mirorel:info desc='Gets an OAuth access token.'><output name='OAuthAccessToken' desc='The access token.' /></mirorel:info>";
 		}
 	}

@@ -129,7 +129,7 @@ namespace ceo190K {
 			this.C.m(context.GetInput("url"), AL.DefaultIfEmpty(context.GetInput("urltype"), "direct"), context.GetInput("method"));
 		}
 
-		public string c() {
+		public string Describe() {
 			return "<mirorel:info desc='Reads the entities of an OData URL.'><input name='url' desc='The URL to read.' /><input name='urltype' desc='search, id, entityhref or direct.' /></mirorel:info>";
 		}
 	}

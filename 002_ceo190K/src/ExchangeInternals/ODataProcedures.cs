@@ -35,7 +35,7 @@ namespace ceo190K {
 			context.Run(new ODataServiceDocumentOperation(), w, this);
 		}
 
-		public string c() {
+		public string Describe() {
 			return "<mirorel:info desc='Lists the entities in OData.'><input name='*' desc='There may be several inputs.' /><output name='TableName' desc='The name of the item.' /><output name='other:TableHref' desc='The URL to the item.' /><output name='other:TableKind' desc='The kind of item.' /></mirorel:info>";
 		}
 

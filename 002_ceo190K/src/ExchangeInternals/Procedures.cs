@@ -41,7 +41,7 @@ namespace ceo190K {
 			context.Run(new CreateItemOperation(), r, this);
 		}
 
-		public string c() {
+		public string Describe() {
 			TextBuilder info = new TextBuilder();
 			info.Append("<mirorel:info                     desc='Adds an entity to Exchange.'>");
 			info.Append("<input name='*'               desc='Inputs may vary for various operations.' />");
@@ -87,7 +87,7 @@ namespace ceo190K {
 			}
 		}
 
-		public string c() {
+		public string Describe() {
 			TextBuilder info = new TextBuilder();
 			info.Append("<mirorel:info                     desc='Deletes an entity from Exchange.'>");
 			info.Append("<input name='*'               desc='Inputs may vary for various operations.' />");

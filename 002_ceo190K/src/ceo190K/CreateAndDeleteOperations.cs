@@ -190,7 +190,7 @@ namespace ceo190K {
 			return prefix + ":" + path.Replace( "/", "/" + prefix + ":" );
 		}
 
-		public string c() {
+		public string Describe() {
 			return this.GetInfo();
 		}
 
@@ -457,7 +457,7 @@ namespace ceo190K {
 			return result;
 		}
 
-		public string c() {
+		public string Describe() {
 			return GetInfo();
 		}
 
@@ -563,7 +563,7 @@ namespace ceo190K {
 			}
 		}
 
-		public string c() {
+		public string Describe() {
 			return GetInfo();
 		}
 

@@ -108,7 +108,7 @@ namespace ceo190K {
             }
             return attributes;
         }
-        public string c() {
+        public string Describe() {
             return this.GetInfo();
         }
         /// <summary>

@@ -617,7 +617,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     return itemids;
   }
   
-  public string c(){
+  public string Describe(){
     TextBuilder info=new TextBuilder();
     info.Append("<mirorel:info                     desc='Searches for an entity in Exchange given an entity name.'>");
     info.Append("<input name='*'               desc='Inputs may vary for various operations.' />");

@@ -24,7 +24,7 @@ internal class ExchangeTestConnectionProcedure:ExchangeProcedureBase, IOperation
     connection.Run(new FindItemOperation(),r,this);
   }
   
-  public string c(){
+  public string Describe(){
     string info="";
 
     return info;

@@ -60,7 +60,7 @@ internal class ExchangeUpdateProcedure:ExchangeProcedureBase, IOperation,IItemSi
     context.Run(new UpdateItemOperation(),r,this);
   }
   
-  public string c(){
+  public string Describe(){
     TextBuilder info=new TextBuilder();
     info.Append("<mirorel:info                     desc='Updates an entity in Exchange.'>");
     info.Append("<input name='*'               desc='Inputs may vary for various operations.' />");

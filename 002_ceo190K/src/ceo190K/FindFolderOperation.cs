@@ -138,7 +138,7 @@ namespace ceo190K {
             string viewTemplate = "      <m:IndexedPageFolderView {0}BasePoint=\"Beginning\" Offset=\"" + offset + "\"/>\r\n";
             return AL.Format(viewTemplate, new string[] { maxEntries });
         }
-        public string c() {
+        public string Describe() {
             return this.GetInfo();
         }
         protected internal virtual string GetInfo() {

@@ -231,7 +231,7 @@ namespace ceo190K  {
 			return result;
 		}
 		
-		public string c() {
+		public string Describe() {
 			return B();
 		}
 		

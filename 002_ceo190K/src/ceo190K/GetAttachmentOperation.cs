@@ -191,7 +191,7 @@ namespace ceo190K  {
 			return bodyType;
 		}
 		
-		public string c() {
+		public string Describe() {
 			return "";
 		}
 	}

@@ -115,7 +115,7 @@ namespace ceo190K  {
 			}
 		}
 		
-		public string c() {
+		public string Describe() {
 			return p();
 		}
 		

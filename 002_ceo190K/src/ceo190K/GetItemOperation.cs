@@ -352,7 +352,7 @@ namespace ceo190K
          return Result;
 
       }
-      public string c()
+      public string Describe()
       {
          string a = r();
 

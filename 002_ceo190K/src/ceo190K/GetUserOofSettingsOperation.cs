@@ -134,7 +134,7 @@ namespace ceo190K
             }
         }
 
-        public string c()
+        public string Describe()
         {
             return p();
         }

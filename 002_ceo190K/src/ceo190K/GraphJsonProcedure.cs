@@ -92,7 +92,7 @@ internal class GraphJsonProcedure:ODataRequestBuilder,IOperation{
 	
   }
   
-  public string c(){
+  public string Describe(){
     string info=null;
 		return info;
   }

@@ -39,7 +39,7 @@ namespace ceo190K {
       output.Publish();
     }
 
-    public string c() {
+    public string Describe() {
       TextBuilder mirorelEntity = new TextBuilder();
 
       mirorelEntity.Append("<mirorel:info               desc='Lists the entities in OData.'>");

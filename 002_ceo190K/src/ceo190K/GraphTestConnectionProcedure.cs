@@ -41,7 +41,7 @@ namespace ceo190K
             }
         }
 
-        public String c()
+        public String Describe()
         {
             String psXV = null;
 

@@ -1,7 +1,7 @@
 namespace ceo190K {
 	using System;
 	internal class HttpGetOperation : HttpOperationBase, IOperation {
-		public string c() {
+		public string Describe() {
 			string info;
 			string[] parts = new string[5];
 			parts[0] = "<mirorel:info desc='Get a document from the Web using the HTTP get method.'>";

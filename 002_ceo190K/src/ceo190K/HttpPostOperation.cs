@@ -1,7 +1,7 @@
 namespace ceo190K {
 	using System;
 	internal class HttpPostOperation : HttpOperationBase, IOperation {
-		public string c() {
+		public string Describe() {
 			string info;
 			string[] parts = new string[7];
 			parts[0] = "<mirorel:info desc='Post data to a URL using the HTTP post method.'>";

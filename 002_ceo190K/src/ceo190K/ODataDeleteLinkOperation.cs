@@ -6,7 +6,7 @@ namespace ceo190K {
 			this.H(context);
 			this.C.m(context.GetInput("sourceid"), context.GetInput("destinationid"));
 		}
-		public string c() {
+		public string Describe() {
 			return "";
 		}
 	}

@@ -6,7 +6,7 @@ namespace ceo190K {
 			this.H(context);
 			this.C.B(context.GetInput("sourceid"), context.GetInput("destinationentityset"));
 		}
-		public string c() {
+		public string Describe() {
 			return "";
 		}
 	}

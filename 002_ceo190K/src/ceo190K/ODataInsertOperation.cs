@@ -6,7 +6,7 @@ namespace ceo190K {
 			this.H(context);
 			this.C.D(context.GetInput(""));
 		}
-		public string c() {
+		public string Describe() {
 			return "";
 		}
 	}

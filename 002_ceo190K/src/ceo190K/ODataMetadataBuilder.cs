@@ -904,7 +904,7 @@ namespace ceo190K {
             return ddd.BoolProperty("NullDescriptions", true) ? null : description;
         }
 
-        public string c() {
+        public string Describe() {
             return "";
         }
 

@@ -9,7 +9,7 @@ namespace ceo190K {
 		public EdmModel m() {
 			return this.C != null ? this.C.gX() : null;
 		}
-		public string c() {
+		public string Describe() {
 			return "";
 		}
 	}

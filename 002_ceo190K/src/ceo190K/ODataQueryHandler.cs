@@ -454,7 +454,7 @@ namespace ceo190K {
             } else
                 return false;
         }
-        public String c() {
+        public String Describe() {
             return "";
         }
         private static void SetParentIds(ColumnInfo[] columns, OperationItem parameters) {

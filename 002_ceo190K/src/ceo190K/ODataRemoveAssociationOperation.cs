@@ -81,7 +81,7 @@ namespace ceo190K {
 
 			context.Run((IOperation)new ODataDeleteLinkOperation(), w, (IItemSink)this);
 		}
-		public string c() {
+		public string Describe() {
 			return "";
 		}
 		public void Receive(OperationItem response) {

@@ -6,7 +6,7 @@ namespace ceo190K {
 			this.H(context);
 			this.C.N();
 		}
-		public string c() {
+		public string Describe() {
 			return "";
 		}
 	}

@@ -20,7 +20,7 @@ namespace ceo190K {
 				throw ODataErrors.V("Test Connection", "Unrecognized response from the server.", new object[0]);
 			}
 		}
-		public string c() {
+		public string Describe() {
 			TextBuilder info = new TextBuilder();
 			info.Append("<mirorel:info                     desc='Test the connection to see if we can communicate with QuickBooks.'>");
 			info.Append("<input name='*'               desc='All inputs are available.' />");

@@ -33,7 +33,7 @@ namespace ceo190K {
       context.Publish();
     }
 
-    public String c()
+    public String Describe()
     {
       String result = "";
 
@@ -57,7 +57,7 @@ namespace ceo190K {
       n(context, "", "POST", url, null, false, false);
     }
 
-    public String c()
+    public String Describe()
     {
       String result = "";
 

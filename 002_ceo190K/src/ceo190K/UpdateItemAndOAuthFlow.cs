@@ -332,7 +332,7 @@ namespace ceo190K {
         }
 
 
-        public string c() {
+        public string Describe() {
             string info = r();
             
             return info;

@@ -202,7 +202,7 @@ namespace ceo190K
 		}
 
 		// Returns a description of this procedure...
-		public string c()
+		public string Describe()
 		{
 			StringBuilder sb = new StringBuilder();
 
@@ -244,7 +244,7 @@ namespace ceo190K
 	{
 		private OperationContext _oRequest;
 
-        public string c()
+        public string Describe()
         {
 			string sRet = null;
 

@@ -131,7 +131,7 @@ namespace ceo190K {
     private const string SOAP = "<?xml version=\"1.0\" encoding=\"utf-8\"?>\r\n<soap:Envelope xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\" \r\n               xmlns:xsd=\"http://www.w3.org/2001/XMLSchema\" \r\n               xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\" \r\n               xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\"\r\n               xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\" >\r\n  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{5}  </soap:Header>\r\n  <soap:Body>\r\n    <m:SendItem SaveItemToFolder=\"{1}\">\r\n      <m:ItemIds>\r\n        <t:ItemId Id=\"{2}\" ChangeKey=\"{3}\" />\r\n      </m:ItemIds>\r\n{4}    </m:SendItem>\r\n  </soap:Body>\r\n</soap:Envelope>";
     private static string itemBase = "/Envelope/Body/SendItemResponse/ResponseMessages/SendItemResponseMessage";
     #endregion
-    public string c() {
+    public string Describe() {
       return MIROREL();
     }
 

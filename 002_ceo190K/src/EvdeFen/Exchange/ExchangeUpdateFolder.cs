@@ -208,7 +208,7 @@ namespace ceo190K {
     }
     #endregion
 
-    public string c() {
+    public string Describe() {
       return MIROREL();
     }
 
