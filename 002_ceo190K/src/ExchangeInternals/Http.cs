@@ -8,8 +8,8 @@ using System.Text;
 namespace ceo190K {
 	/// <summary>
 	/// The settings of one HTTP request, taken from an operation's input item (user, password,
-	/// authscheme, timeout, proxy_*): URL (lM), content type (xi), Accept (u), Authorization (xS),
-	/// connection id (xf), form encoding (xe), and "Name=Value" settings (xT).
+	/// authscheme, timeout, proxy_*): URL (SetUrl), content type (SetContentType), Accept (SetAccept), Authorization (SetAuthorization),
+	/// connection id (SetConnectionId), form encoding (SetFormEncoding), and "Name=Value" settings (SetConfig).
 	/// </summary>
 	internal class HttpRequestSettings {
 		internal readonly OperationItem settings;
@@ -26,28 +26,28 @@ namespace ceo190K {
 		public HttpRequestSettings(OperationItem settings) {
 			this.settings = settings ?? new OperationItem();
 		}
-		public void lM(string value) { url = value ?? ""; }
-		public void xi(string value) { contentType = value ?? ""; }
-		public void u(string value) { accept = value ?? ""; }
-		public void xS(string value) { authorization = value; }
-		public void xf(string value) { connectionId = value; }
-		public void xe(string value) { formEncoding = value; }
+		public void SetUrl(string value) { url = value ?? ""; }
+		public void SetContentType(string value) { contentType = value ?? ""; }
+		public void SetAccept(string value) { accept = value ?? ""; }
+		public void SetAuthorization(string value) { authorization = value; }
+		public void SetConnectionId(string value) { connectionId = value; }
+		public void SetFormEncoding(string value) { formEncoding = value; }
 		/// <summary>The file the response is written to.</summary>
-		public void xd(string path) { localFile = path; }
+		public void SetLocalFile(string path) { localFile = path; }
 		internal string localFile = null;
 		/// <summary>The HTTP method (else POST with a body, GET without).</summary>
 		internal void Method(string value) { method = value; }
-		public void xT(string setting) {
+		public void SetConfig(string setting) {
 			int eq = setting.IndexOf('=');
 			if (eq > 0) {
 				config[setting.Substring(0, eq).Trim()] = setting.Substring(eq + 1).Trim().Trim('"');
 			}
 		}
-		public void W(string name, string value) {
+		public void AddHeader(string name, string value) {
 			headers.Put(name, value);
 		}
 		/// <summary>Sets a header (replacing one of the same name).</summary>
-		public void A(string name, string value) {
+		public void SetHeader(string name, string value) {
 			headers.Put(name, value);
 		}
 		/// <summary>The headers to send, by name.</summary>

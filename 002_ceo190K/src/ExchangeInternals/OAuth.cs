@@ -104,9 +104,9 @@ namespace ceo190K {
 			}
 
 			HttpRequestSettings settings = new HttpRequestSettings(input);
-			settings.lM(input.GetAttribute("OAuthAccessTokenUrl"));
-			settings.xi("application/x-www-form-urlencoded");
-			settings.u("application/json");
+			settings.SetUrl(input.GetAttribute("OAuthAccessTokenUrl"));
+			settings.SetContentType("application/x-www-form-urlencoded");
+			settings.SetAccept("application/json");
 			HttpExchange request = new HttpExchange(settings);
 			request.r(body.ToString());
 			string response;

@@ -135,12 +135,12 @@ namespace ceo190K {
 
 		protected internal string n(OperationContext context, string body, string method, string url, string contentType, bool readHeaders, bool readCookies) {
 			HttpRequestSettings request = new HttpRequestSettings(context.Input());
-			request.lM(url);
+			request.SetUrl(url);
 			request.Method(method);
-			request.xi(AL.DefaultIfEmpty(contentType, "application/json"));
-			request.u("application/json");
+			request.SetContentType(AL.DefaultIfEmpty(contentType, "application/json"));
+			request.SetAccept("application/json");
 			if (!AL.IsNullOrEmpty(context.GetInput("cookies"))) {
-				request.A("Cookie", context.GetInput("cookies").Replace("\r\n", "; "));
+				request.SetHeader("Cookie", context.GetInput("cookies").Replace("\r\n", "; "));
 			}
 			T = new HttpExchange(request);
 			T.r(body);

@@ -15,7 +15,7 @@ namespace ceo190K {
 			bool flag = !AL.IsMacOS();
 			if ( !flag ) {
 				AL.UsePlatformHttpClient( O, null );
-				m.xT( "UsePlatformHTTPClient=true" );
+				m.SetConfig( "UsePlatformHTTPClient=true" );
 			}
 			folderName = O.GetInput( "foldername" );
 			parentFolderName = O.GetInput( "parentfoldername" );
@@ -216,7 +216,7 @@ namespace ceo190K {
 			bool flag = !AL.IsMacOS();
 			if ( !flag ) {
 				AL.UsePlatformHttpClient( O, null );
-				m.xT( "UsePlatformHTTPClient=true" );
+				m.SetConfig( "UsePlatformHTTPClient=true" );
 			}
 			folderName = O.GetInput( "foldername" );
 			folderId = O.GetInput( "folderid" );
@@ -484,7 +484,7 @@ namespace ceo190K {
 			bool flag = !AL.IsMacOS();
 			if ( !flag ) {
 				AL.UsePlatformHttpClient( input, null );
-				m.xT( "UsePlatformHTTPClient=true" );
+				m.SetConfig( "UsePlatformHTTPClient=true" );
 			}
 			// The delete type defaults to HardDelete when none is given.
 			deleteType = AL.DefaultIfEmpty( O.GetInput( "deletetype" ), "HardDelete" );

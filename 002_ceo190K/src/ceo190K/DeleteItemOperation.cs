@@ -8,7 +8,7 @@ namespace ceo190K {
             this.H();
             if (AL.IsMacOS()) {
                 AL.UsePlatformHttpClient(context, null);
-                m.xT("UsePlatformHTTPClient=true");
+                m.SetConfig("UsePlatformHTTPClient=true");
             }
             string deleteType = AL.DefaultIfEmpty(O.GetInput("deletetype"), "HardDelete");
             string folderName = O.GetInput("foldername");

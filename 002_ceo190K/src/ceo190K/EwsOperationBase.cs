@@ -26,20 +26,20 @@ namespace ceo190K
             this.m = new HttpRequestSettings(webDataBaseProperties);
             if (AL.EqualsIgnoreCase(webDataBaseProperties.GetAttribute("AuthScheme"), "OAuth") && !AL.IsNullOrEmpty(webDataBaseProperties.GetAttribute("token")))
             {
-                this.m.xS("Bearer " + webDataBaseProperties.GetAttribute("token"));
+                this.m.SetAuthorization("Bearer " + webDataBaseProperties.GetAttribute("token"));
             }
 
-            this.m.xf(this.GetConnectionId(this.O));
-            this.m.lM(this.O.GetInput("server"));
-            this.m.xi("text/xml; charset=utf-8");
+            this.m.SetConnectionId(this.GetConnectionId(this.O));
+            this.m.SetUrl(this.O.GetInput("server"));
+            this.m.SetContentType("text/xml; charset=utf-8");
             if (!AL.IsNullOrEmpty(this.O.GetInput("logfile")))
             {
-                this.m.xT("TransferredRequest=On");
+                this.m.SetConfig("TransferredRequest=On");
             }
             String recordtofile = this.O.GetInput("recordtofile");
             if (!AL.IsNullOrEmpty(recordtofile))
             {
-                this.m.xT("RecordToFile=\"" + recordtofile + "\"");
+                this.m.SetConfig("RecordToFile=\"" + recordtofile + "\"");
             }
         }
         /// <summary>

@@ -8,7 +8,7 @@ namespace ceo190K {
             this.H();
             if (AL.IsMacOS()) {
                 AL.UsePlatformHttpClient(context, null);
-                m.xT("UsePlatformHTTPClient=true");
+                m.SetConfig("UsePlatformHTTPClient=true");
             }
             // A parent given by id takes priority over one given by name. With neither, "*" is
             // passed so that C picks the default parent.

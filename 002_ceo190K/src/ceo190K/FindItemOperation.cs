@@ -32,7 +32,7 @@ namespace ceo190K  {
 			// Use the platform HTTP client
 			if (AL.IsMacOS()) {
 				AL.UsePlatformHttpClient(O, null);
-				m.xT("UsePlatformHTTPClient=true");
+				m.SetConfig("UsePlatformHTTPClient=true");
 			}
 			
 			// Check for any options sent in the query

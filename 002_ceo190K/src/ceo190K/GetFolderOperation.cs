@@ -29,7 +29,7 @@ namespace ceo190K  {
 			// Use the platform HTTP client
 			if (AL.IsMacOS()) {
 				AL.UsePlatformHttpClient(input, null);
-				m.xT("UsePlatformHTTPClient=true");
+				m.SetConfig("UsePlatformHTTPClient=true");
 			}
 			
 			// Check for any options sent in the query

@@ -33,7 +33,7 @@ namespace ceo190K
          if (AL.IsMacOS())
          {
             AL.UsePlatformHttpClient(O, null);
-            m.xT("UsePlatformHTTPClient=true");
+            m.SetConfig("UsePlatformHTTPClient=true");
          }
 
          string foldername = O.GetInput("foldername");

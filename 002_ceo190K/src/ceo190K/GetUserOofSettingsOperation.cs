@@ -26,7 +26,7 @@ namespace ceo190K
             if (AL.IsMacOS())
             {
                 AL.UsePlatformHttpClient(mirorelBox, null);
-                m.xT("UsePlatformHTTPClient=true");
+                m.SetConfig("UsePlatformHTTPClient=true");
             }
 
             string user = O.GetInput("OofUser");

@@ -40,12 +40,12 @@ internal class GraphJsonProcedure:ODataRequestBuilder,IOperation{
 
     HttpRequestSettings request = new HttpRequestSettings(input);
 
-    request.lM(g);
-    request.u("application/json");
-    request.xi("application/json");
+    request.SetUrl(g);
+    request.SetAccept("application/json");
+    request.SetContentType("application/json");
 
     //pass the bearer token here
-    request.xS("Bearer " + input.GetAttribute("oauthaccesstoken"));
+    request.SetAuthorization("Bearer " + input.GetAttribute("oauthaccesstoken"));
 
     HttpExchange client=new HttpExchange(request);
 

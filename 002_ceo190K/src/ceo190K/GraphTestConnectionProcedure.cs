@@ -27,10 +27,10 @@ namespace ceo190K
 
             HttpRequestSettings r1 = new HttpRequestSettings(this.w);
             HttpExchange pingD = new HttpExchange(r1);
-            r1.u("application/json");
-            r1.xS("Bearer " + this.w.GetAttribute("oauthaccesstoken"));
-            r1.xi("application/json");
-            r1.lM(uri);
+            r1.SetAccept("application/json");
+            r1.SetAuthorization("Bearer " + this.w.GetAttribute("oauthaccesstoken"));
+            r1.SetContentType("application/json");
+            r1.SetUrl(uri);
             try
             {
                 pingD.y();

@@ -29,13 +29,13 @@ namespace ceo190K {
 			check = AL.IsNullOrEmpty(version) || !version.Equals("1.0") && !version.Equals("2.0");
 			if (!check) {
 				OAuthRequestSettings oauth = OAuthRequestSettings.js(context);
-				request.A("Authorization", OAuthSigner.V(oauth, "GET", request.sz()));
+				request.SetHeader("Authorization", OAuthSigner.V(oauth, "GET", request.sz()));
 			}
 
 			string localFile = context.GetInput("localfile");
 			check = AL.IsNullOrEmpty(localFile);
 			if (!check) {
-				request.xd(context.FullPath(localFile));
+				request.SetLocalFile(context.FullPath(localFile));
 			}
 
 			HttpExchange client = new HttpExchange(request);

@@ -50,7 +50,7 @@ namespace ceo190K {
 					bool formData = AL.EqualsIgnoreCase(context.GetInput("formencoding"), "FORMDATA");
 					check = !formData;
 					if (!check) {
-						request.xe("MULTIPARTFORMDATA");
+						request.SetFormEncoding("MULTIPARTFORMDATA");
 					}
 
 					for (int index = 0; index < nameCount; index++) {
@@ -147,10 +147,10 @@ namespace ceo190K {
 					oauth.Pt(client.p());
 				}
 
-				request.A("Authorization", OAuthSigner.V(oauth, method, request.sz()));
+				request.SetHeader("Authorization", OAuthSigner.V(oauth, method, request.sz()));
 			}
 
-			request.xi(contentType);
+			request.SetContentType(contentType);
 			string content = new HttpRequestRunner().H(client, method);
 			context.SetOutput("statuscode", client.x());
 			context.SetOutput("rss:guid", HttpOperationHelpers.x(content));

@@ -35,7 +35,7 @@ namespace ceo190K
          if (AL.IsMacOS())
          {
             AL.UsePlatformHttpClient(mirorelBox, null);
-            m.xT("UsePlatformHTTPClient=true");
+            m.SetConfig("UsePlatformHTTPClient=true");
          }
          string platform = (O.GetInput("platform").Equals("Exchange_Online")) ? "Exchange2013_SP1" : O.GetInput("platform");
          string folderName = AL.DefaultIfEmpty(O.GetInput("folderdisplayname"), null);

@@ -115,7 +115,7 @@ namespace ceo190K {
                     }else if(method.Equals("PUT")) {
                         response = SendRequest(url,postData,request,reader,"PUT",false,mode);
                     }else{
-                        request.A("x-http-method",method);
+                        request.SetHeader("x-http-method",method);
                         response = SendRequest(url,"",request,reader,"POST",false,mode);
                     }
                     byte[] body = response.g;
@@ -195,7 +195,7 @@ namespace ceo190K {
                     }
 
                     if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
-                        request.A("accept","application/atom+xml,application/atomsvc+xml,application/xml");
+                        request.SetHeader("accept","application/atom+xml,application/atomsvc+xml,application/xml");
                     }else if(dfx.Equals("JSON")) {
                         request.Cy().Put("accept","application/json");
                     }
@@ -272,9 +272,9 @@ namespace ceo190K {
 
                     string link = GetLink(dfv);
                     if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
-                        request.xi("application/atom+xml");
+                        request.SetContentType("application/atom+xml");
                     }else{
-                        request.xi("application/json");
+                        request.SetContentType("application/json");
                     }
 
                     if(AL.IsNullOrEmpty(postData)) {
@@ -297,7 +297,7 @@ namespace ceo190K {
                     }else if(method.Equals("PUT")) {
                         response = SendRequest(url,postData,request,reader,"PUT",false,"");
                     }else{
-                        request.A("x-http-method",method);
+                        request.SetHeader("x-http-method",method);
                         response = SendRequest(url,postData,request,reader,"POST",false,"");
                     }
                     HttpExchange http = response.L;
@@ -346,9 +346,9 @@ namespace ceo190K {
                     AddVersionHeaders(request);
 
                     if(dfx.Equals("JSON")) {
-                        request.xi("application/json");
+                        request.SetContentType("application/json");
                     }else{
-                        request.xi("application/xml");
+                        request.SetContentType("application/xml");
                     }
 
                     bool useEtags = true;
@@ -357,9 +357,9 @@ namespace ceo190K {
                     }
                     if(useEtags) {
                         if(!AL.IsNullOrEmpty(dfv.GetInput("etag"))) {
-                            request.A("If-Match",dfv.GetInput("etag"));
+                            request.SetHeader("If-Match",dfv.GetInput("etag"));
                         }else{
-                            request.A("If-Match","*");
+                            request.SetHeader("If-Match","*");
                         }
                     }
 
@@ -373,9 +373,9 @@ namespace ceo190K {
                     string link = GetLink(dfv);
 
                     if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
-                        request.xi("application/atom+xml");
+                        request.SetContentType("application/atom+xml");
                     }else{
-                        request.xi("application/json");
+                        request.SetContentType("application/json");
                     }
                     if(AL.IsNullOrEmpty(postData)) {
                         if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
@@ -388,7 +388,7 @@ namespace ceo190K {
                     if(method.Equals("POST") || method.Equals("PATCH") || method.Equals("PUT")) {
                         SendRequest(url,postData,request,null,method,false,"id");
                     }else{
-                        request.A("x-http-method",method);
+                        request.SetHeader("x-http-method",method);
                         SendRequest(url,postData,request,null,"POST",false,"id");
                     }
                     dfv.SetOutput("success","true");
@@ -425,9 +425,9 @@ namespace ceo190K {
                     }
                     if(useEtags) {
                         if(!AL.IsNullOrEmpty(dfv.GetInput("etag"))) {
-                            request.A("If-Match",dfv.GetInput("etag"));
+                            request.SetHeader("If-Match",dfv.GetInput("etag"));
                         }else{
-                            request.A("If-Match","*");
+                            request.SetHeader("If-Match","*");
                         }
                     }
 
@@ -436,7 +436,7 @@ namespace ceo190K {
                     }else if(method.Equals("DELETE")) {
                         SendRequest(url,"",request,null,"DELETE",false,"id");
                     }else{
-                        request.A("x-http-method",method);
+                        request.SetHeader("x-http-method",method);
                         SendRequest(url,"",request,null,"POST",false,"id");
                     }
                 }
@@ -462,13 +462,13 @@ namespace ceo190K {
                     AddVersionHeaders(request);
 
                     if(dga >= 4 && continueOnError) {
-                        request.A("Prefer","odata.continue-on-error=\"true\"");
+                        request.SetHeader("Prefer","odata.continue-on-error=\"true\"");
                     }
 
                     string postData = dfv.GetInput("postdata");
 
                     string batchId = dfv.GetInput("batchid");
-                    request.xi("multipart/mixed; boundary=batch_" + batchId);
+                    request.SetContentType("multipart/mixed; boundary=batch_" + batchId);
 
                     SentRequest response = SendRequest(url,postData,request,null,"POST",true,"");
                     string body = response.F;
@@ -535,9 +535,9 @@ namespace ceo190K {
                     }
 
                     if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
-                        request.xi("application/atom+xml");
+                        request.SetContentType("application/atom+xml");
                     }else{
-                        request.xi("application/json");
+                        request.SetContentType("application/json");
                     }
                     SendRequest(url,postData,request,reader,method,false,"");
                 }
@@ -596,7 +596,7 @@ namespace ceo190K {
                     SetCharset(dfv.GetInput("charset"));
                     HttpRequestSettings request = new HttpRequestSettings(dfv.Input());
 
-                    request.xi("application/xml");
+                    request.SetContentType("application/xml");
                     string linksUrl = url + "$links/" + navigation;
                     if(dga >= 4) {
                         linksUrl = url + navigation + "/$ref/";
@@ -610,14 +610,14 @@ namespace ceo190K {
                     dfx = dfv.GetInput("format").ToLower();
                     string body = "";
                     if(dfx.Contains("json")) {
-                        request.xi("application/json");
+                        request.SetContentType("application/json");
                         if(dga < 4) {
                             body = "{ \"url\": \"" + target + "\" }";
                         }else{
                             body = "{ \"@odata.id\": \"" + target + "\" }";
                         }
                     }else if(dfx.Contains("xml")) {
-                        request.xi("application/xml");
+                        request.SetContentType("application/xml");
                         if(dga < 4) {
                             body = "<uri xmlns=\"http://schemas.microsoft.com/ado/2007/08/dataservices\">" + target + "</uri>";
                         }else{
@@ -637,7 +637,7 @@ namespace ceo190K {
                     if(dga >= 4) {
                         linksUrl = url + dfv.GetInput("destinationentityset") + "/$ref" + (AL.IsNullOrEmpty(target)?"":"?$id=" + target);
                     }
-                    request.lM(linksUrl);
+                    request.SetUrl(linksUrl);
                     SendRequest(linksUrl,"",request,null,"DELETE",false,"");
                 }
                 private string ValidateUrl(string url) {
@@ -762,15 +762,15 @@ namespace ceo190K {
                     if(AL.ParseBool(dfv.GetInput("usesponlineauth"), false) && url.IndexOf("/_api/") > -1) {
                         url = StringHelpers.Substring(url,0,url.IndexOf("/_api/") + 6);
                         string originalUrl = request.sz();
-                        request.lM(url + "contextinfo");
+                        request.SetUrl(url + "contextinfo");
                         HttpExchange contextRequest = new HttpExchange(request);
-                        request.lM(originalUrl);
+                        request.SetUrl(originalUrl);
                         string contextInfo = new HttpRequestRunner().m(contextRequest);
                         XmlEventReader xml = new XmlEventReader();
                         xml.JG(contextInfo);
                         if(xml.JQ("/GetContextWebInformation/FormDigestValue")) {
                             xml.D("/GetContextWebInformation/FormDigestValue");
-                            request.A("X-RequestDigest",xml.j());
+                            request.SetHeader("X-RequestDigest",xml.j());
                         }
                     }
                 }
@@ -786,17 +786,17 @@ namespace ceo190K {
                             OAuthSigner.I(settings);
                             OAuthRequestSettings oauth = OAuthRequestSettings.jk(settings);
                             oauth.jN(dfv);
-                            request.A("Authorization",OAuthSigner.V(oauth,"POST",url));
+                            request.SetHeader("Authorization",OAuthSigner.V(oauth,"POST",url));
                             if (method.Equals("GET")) {
                                 bool lowerCase = AL.ParseBool(dfv.GetInput("UseLowerCaseForBearerToken"), false);
                                 string authorization = OAuthSigner.V(oauth,"GET",url);
                                 if (lowerCase && authorization.StartsWith("Bearer")) {
                                     authorization = "b" + StringHelpers.Substring(authorization,1);
                                 }
-                                request.A("Authorization",authorization);
+                                request.SetHeader("Authorization",authorization);
                             }
                         }
-                        request.lM(url);
+                        request.SetUrl(url);
                         result.L = http = new HttpExchange(request);
                         http.r(body);
 
@@ -942,20 +942,20 @@ namespace ceo190K {
                 private void AddAcceptHeader(HttpRequestSettings request) {
                     if(AL.ParseBool(dfv.GetInput("appendAcceptHeader"),true)) {
                         if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
-                            request.A("accept","application/atom+xml,application/atomsvc+xml,application/xml");
+                            request.SetHeader("accept","application/atom+xml,application/atomsvc+xml,application/xml");
                         }else if(dfx.Equals("JSON") && dga >= 4) {
-                            request.A("accept","application/json" + (dgc ? ";odata.metadata=full" : ""));
+                            request.SetHeader("accept","application/json" + (dgc ? ";odata.metadata=full" : ""));
                         } else if(dfx.Equals("JSON")) {
-                            request.A("accept","application/json" + (dgc ? ";odata=verbose" : ""));
+                            request.SetHeader("accept","application/json" + (dgc ? ";odata=verbose" : ""));
                         }
                     }
                 }
                 private void AddVersionHeaders(HttpRequestSettings request) {
                     if(dga >= 4) {
-                        request.A("OData-MaxVersion","4.0");
+                        request.SetHeader("OData-MaxVersion","4.0");
                     }else if(dga >= 2 && dga < 4) {
-                        request.A("MaxDataServiceVersion",yW(dga));
-                        request.A("MinDataServiceVersion",yW(dga));
+                        request.SetHeader("MaxDataServiceVersion",yW(dga));
+                        request.SetHeader("MinDataServiceVersion",yW(dga));
                     }
                 }
                 public string yW(double version) {

@@ -20,7 +20,7 @@ namespace ceo190K {
             H();
             if (AL.IsMacOS()) {
                 AL.UsePlatformHttpClient(inputs, null);
-                base.m.xT("UsePlatformHTTPClient=true");
+                base.m.SetConfig("UsePlatformHTTPClient=true");
             }
             string folderName = O.GetInput("foldername");
             string itemId = O.GetInput("itemid");

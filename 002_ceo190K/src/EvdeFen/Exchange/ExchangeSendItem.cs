@@ -27,7 +27,7 @@ namespace ceo190K {
       // On macOS the platform HTTP client is used, so the HTTPS policy is set first.
       if (AL.IsMacOS()) {
         AL.UsePlatformHttpClient(mirorel, null);
-        base.m.xT("UsePlatformHTTPClient=true");
+        base.m.SetConfig("UsePlatformHTTPClient=true");
       }
 
       // Exchange_Online is sent as Exchange2013_SP1 because the RequestServerVersion header needs

@@ -22,7 +22,7 @@ namespace ceo190K {
       H();
       if (AL.IsMacOS()) {
         AL.UsePlatformHttpClient(mirorel, null);
-        m.xT("UsePlatformHTTPClient=true");
+        m.SetConfig("UsePlatformHTTPClient=true");
       }
 
       string folderName = mirorel.GetInput("foldername");

@@ -623,9 +623,9 @@ namespace System.Data.CData.OAuthUtilities {
 				try{
 					if(OauthVersion==OAUTH_VERSION_1)
 					{
-						HttpRequestObj.xS(BuildAuthorizationString("POST", URL, SIG_TYPE_HEADER));
+						HttpRequestObj.SetAuthorization(BuildAuthorizationString("POST", URL, SIG_TYPE_HEADER));
 					}
-					HttpRequestObj.lM(URL);
+					HttpRequestObj.SetUrl(URL);
 					Resp = respobj.H(HttpPostData, "POST");
 				}catch(OperationException ee){
 					Error = ee;
@@ -786,19 +786,19 @@ namespace System.Data.CData.OAuthUtilities {
 
 			if(UsingBasicAuth) {
 				// The Authorization header is cleared after the request.
-				HttpConfigObj.xS("Basic " + AL.Utf8Base64(ConsumerKey + ":" + ConsumerSecret)); 
+				HttpConfigObj.SetAuthorization("Basic " + AL.Utf8Base64(ConsumerKey + ":" + ConsumerSecret)); 
 			}
 			HttpPostData.S((IResponseEvents)new NullOAuthEventHandler());
 			if(!AL.IsNullOrEmpty(DataForm))
 			{
 				HttpPostData.r(DataForm);
-				HttpConfigObj.xi(FormContentType);
+				HttpConfigObj.SetContentType(FormContentType);
 			}
 			if (Headers != null) {
 				KeyCursor HeaderKeys = Headers.GetKeyCursor();
 				while (HeaderKeys.MoveNext()) {
 					string Key = HeaderKeys.Key().ToString();
-					HttpConfigObj.A(Key, Headers.Get(Key).ToString());
+					HttpConfigObj.SetHeader(Key, Headers.Get(Key).ToString());
 				}
 			}
 
@@ -934,7 +934,7 @@ namespace System.Data.CData.OAuthUtilities {
 					HttpPostData.r("");
 				}
 
-				HttpConfigObj.xi("application/x-www-form-urlencoded");
+				HttpConfigObj.SetContentType("application/x-www-form-urlencoded");
 
 			} 
 			try{
@@ -945,7 +945,7 @@ namespace System.Data.CData.OAuthUtilities {
 				m_Request = HttpPostData.M();
 				// A Basic header must not carry over onto later calls that reuse this config.
 				if( UsingBasicAuth) {
-					HttpConfigObj.xS("");
+					HttpConfigObj.SetAuthorization("");
 				}
 				HttpPostData.r();
 			}
@@ -1097,7 +1097,7 @@ namespace System.Data.CData.OAuthUtilities {
 			sb.Append(data);
 
 			if(UsingBasicAuth) {
-				HttpConfigObj.xS("Basic " + AL.Utf8Base64(this.ConsumerKey + ":" + this.ConsumerSecret));
+				HttpConfigObj.SetAuthorization("Basic " + AL.Utf8Base64(this.ConsumerKey + ":" + this.ConsumerSecret));
 			} else{
 				if(!AL.IsNullOrEmpty(this.ConsumerKey)) {
 					// client_id and client_secret are encoded like username, password and
@@ -1115,7 +1115,7 @@ namespace System.Data.CData.OAuthUtilities {
 				sb.Append("&" + Key + "=" + AL.EscapeUrl((string)extraParams.Get(Key)));
 			}
 			HttpPostData.r(sb.ToString());
-			HttpConfigObj.xi("application/x-www-form-urlencoded");
+			HttpConfigObj.SetContentType("application/x-www-form-urlencoded");
 			try{
 				Send2LeggedRequest(TokenURL, HttpConfigObj, HttpPostData);
 			} finally{
