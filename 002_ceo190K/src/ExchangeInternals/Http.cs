@@ -57,8 +57,8 @@ namespace ceo190K {
 	}
 
 	/// <summary>
-	/// One HTTP exchange built on HttpRequestSettings: r(body) sets the posted text, Q/D add form fields, y sends it;
-	/// M is the content type of the response, r() releases it.
+	/// One HTTP exchange built on HttpRequestSettings: SetBody sets the posted text, AddFormBytes/AddFormField add form fields, SendForText sends it;
+	/// ResponseContentType is the content type of the response, Release releases it.
 	/// </summary>
 	internal class HttpExchange {
 		internal readonly HttpRequestSettings settings;
@@ -76,34 +76,34 @@ namespace ceo190K {
 		public HttpExchange(HttpRequestSettings settings) {
 			this.settings = settings;
 		}
-		public void r(string value) { body = value; }
-		public void D(string name, string value) { form.Add(new KeyValuePair<string, object>(name, value)); }
-		public void Q(string name, byte[] value) { form.Add(new KeyValuePair<string, object>(name, value)); }
-		public string M() { return responseContentType; }
+		public void SetBody(string value) { body = value; }
+		public void AddFormField(string name, string value) { form.Add(new KeyValuePair<string, object>(name, value)); }
+		public void AddFormBytes(string name, byte[] value) { form.Add(new KeyValuePair<string, object>(name, value)); }
+		public string ResponseContentType() { return responseContentType; }
 		public int StatusCode() { return statusCode; }
 		/// <summary>The status code of the response.</summary>
 		public int W() { return statusCode; }
 		/// <summary>The status line of the response ("200 OK").</summary>
-		public string x() { return statusCode + (AL.IsNullOrEmpty(statusText) ? "" : " " + statusText); }
+		public string StatusLine() { return statusCode + (AL.IsNullOrEmpty(statusText) ? "" : " " + statusText); }
 		/// <summary>The headers of the response (lower-case names).</summary>
-		public OrderedNameMap F() { return responseHeaders; }
+		public OrderedNameMap ResponseHeaders() { return responseHeaders; }
 		/// <summary>The cookies the response set.</summary>
-		public OrderedNameMap k() { return cookies; }
+		public OrderedNameMap Cookies() { return cookies; }
 		/// <summary>The issuer and the subject of the server's certificate, or "".</summary>
-		public string S() { return issuer; }
-		public string L() { return subject; }
+		public string Issuer() { return issuer; }
+		public string Subject() { return subject; }
 		/// <summary>The body to send.</summary>
-		public string p() { return body ?? ""; }
+		public string Body() { return body ?? ""; }
 		/// <summary>Hands the response to a listener: its headers, then its body in chunks, then the end of the record.</summary>
-		public void S(IResponseEvents responseListener) { listener = responseListener; }
+		public void SetListener(IResponseEvents responseListener) { listener = responseListener; }
 		/// <summary>
 		/// Parses what the listener's decoder has taken so far: the readers behind the listener read
 		/// the text as it comes, so nothing waits here.
 		/// </summary>
-		public void j() { }
+		public void Parse() { }
 
 		/// <summary>Sends the request with a method and streams the response to the listener.</summary>
-		public void j(string method) {
+		public void SendToListener(string method) {
 			settings.Method(method);
 			HttpWebResponse response = Send();
 			using (response) {
@@ -199,13 +199,13 @@ namespace ceo190K {
 				}
 			}
 		}
-		public void r() {
+		public void Release() {
 			body = null;
 			form.Clear();
 		}
 
 		/// <summary>Sends the request and returns the response text.</summary>
-		public string y() {
+		public string SendForText() {
 			HttpWebRequest request = Prepare();
 			byte[] payload = this.payload;
 			string method = request.Method;
@@ -402,11 +402,11 @@ namespace ceo190K {
 		private string last = null;
 
 		public string m(HttpExchange request) {
-			return request.y();
+			return request.SendForText();
 		}
 		public string H(HttpExchange request, string method) {
 			request.settings.Method(method);
-			return last = request.y();
+			return last = request.SendForText();
 		}
 		public byte[] T(HttpExchange request, string method) {
 			byte[] bytes = request.Bytes(method);

@@ -108,13 +108,13 @@ namespace ceo190K {
 			settings.SetContentType("application/x-www-form-urlencoded");
 			settings.SetAccept("application/json");
 			HttpExchange request = new HttpExchange(settings);
-			request.r(body.ToString());
+			request.SetBody(body.ToString());
 			string response;
 			try {
 				response = new HttpRequestRunner().m(request);
 			}
 			finally {
-				request.r();
+				request.Release();
 			}
 			Dictionary<string, object> token = new JavaScriptSerializer().Deserialize<Dictionary<string, object>>(response);
 			object value;

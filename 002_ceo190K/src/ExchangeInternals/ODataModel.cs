@@ -143,7 +143,7 @@ namespace ceo190K {
 				request.SetHeader("Cookie", context.GetInput("cookies").Replace("\r\n", "; "));
 			}
 			T = new HttpExchange(request);
-			T.r(body);
+			T.SetBody(body);
 			return new HttpRequestRunner().m(T);
 		}
 	}

@@ -51,12 +51,12 @@ namespace ceo190K {
 				foldersXml,
 				impersonationHeader
 			};
-			request.r( AL.Format( template, values ) );
+			request.SetBody( AL.Format( template, values ) );
 			response = "";
 			try {
 				try {
 					response = new HttpRequestRunner().m( request );
-					contentType = request.M();
+					contentType = request.ResponseContentType();
 					// A response that is not XML is reported as a 500 error before any parsing is
 					// attempted. The content type is handed to the output parser only when it
 					// contains "xml".
@@ -115,7 +115,7 @@ namespace ceo190K {
 				}
 			} finally {
 				// This runs on both success and failure.
-				request.r();
+				request.Release();
 			}
 		}
 
@@ -260,7 +260,7 @@ namespace ceo190K {
 			request = new HttpExchange( m );
 			// Placeholders {4} and {5} are the impersonation and time zone headers, and both sit
 			// inside soap:Header.
-			request.r(
+			request.SetBody(
 				AL.Format(
 					"<soap:Envelope xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\"\r\n               xmlns:xsd=\"http://www.w3.org/2001/XMLSchema\"\r\n               xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"\r\n               xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\"\r\n               xmlns=\"http://schemas.microsoft.com/exchange/services/2006/messages\">\r\n  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{4}{5}  </soap:Header>\r\n  <soap:Body>\r\n    <CreateItem {1} >\r\n      <SavedItemFolderId>\r\n        {2}\r\n      </SavedItemFolderId>\r\n      <Items>\r\n        {3}\r\n      </Items>\r\n    </CreateItem>\r\n  </soap:Body>\r\n</soap:Envelope>",
 					new string[ 6 ] {
@@ -277,7 +277,7 @@ namespace ceo190K {
 			try {
 				try {
 					response = new HttpRequestRunner().m( request );
-					contentType = request.M();
+					contentType = request.ResponseContentType();
 					flag = !contentType.ToLower().Contains( "xml" );
 					if ( !flag ) {
 						output.V( contentType );
@@ -325,7 +325,7 @@ namespace ceo190K {
 					throw new WrappedOperationException( error );
 				}
 			} finally {
-				request.r();
+				request.Release();
 			}
 		}
 
@@ -501,7 +501,7 @@ namespace ceo190K {
 			// Only folderId is placed in the request. The folder name is used solely for the check
 			// above.
 			request = new HttpExchange( m );
-			request.r(
+			request.SetBody(
 				AL.Format(
 					"<?xml version=\"1.0\" encoding=\"utf-8\"?><soap:Envelope xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"               xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\"               xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\">  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{3}  </soap:Header>\r\n  <soap:Body>    <m:DeleteFolder DeleteType=\"{1}\" >      <m:FolderIds>        <t:FolderId Id=\"{2}\"/>      </m:FolderIds>    </m:DeleteFolder>  </soap:Body></soap:Envelope>",
 					new string[ 4 ] {
@@ -516,7 +516,7 @@ namespace ceo190K {
 			try {
 				try {
 					response = new HttpRequestRunner().m( request );
-					contentType = request.M();
+					contentType = request.ResponseContentType();
 					flag = !contentType.ToLower().Contains( "xml" );
 					if ( !flag ) {
 						output.V( contentType );
@@ -559,7 +559,7 @@ namespace ceo190K {
 					throw new WrappedOperationException( error );
 				}
 			} finally {
-				request.r();
+				request.Release();
 			}
 		}
 

@@ -34,12 +34,12 @@ namespace ceo190K {
             // Placeholders: {0} version, {1} DeleteItem attributes, {2} item id, {3} change key,
             // {4} impersonation header, which is inserted raw into the SOAP header.
             string requestTemplate = "<?xml version=\"1.0\" encoding=\"utf-8\"?><soap:Envelope xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"               xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\"               xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\">  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{4}  </soap:Header>\r\n  <soap:Body>    <m:DeleteItem {1}>      <m:ItemIds>        <t:ItemId Id=\"{2}\" ChangeKey=\"{3}\" />      </m:ItemIds>    </m:DeleteItem>  </soap:Body></soap:Envelope>";
-            request.r(AL.Format(requestTemplate, new string[] { platform, deleteAttributes, itemId, itemChangeKey, impersonationHeader }));
+            request.SetBody(AL.Format(requestTemplate, new string[] { platform, deleteAttributes, itemId, itemChangeKey, impersonationHeader }));
             string response = "";
             try {
                 try {
                     response = new HttpRequestRunner().m(request);
-                    string contentType = request.M();
+                    string contentType = request.ResponseContentType();
                     // A non-XML content type usually means an error page or a login page rather
                     // than a service reply; it is turned into a "500" error before any parsing.
                     if (contentType.ToLower().Contains("xml")) {
@@ -85,7 +85,7 @@ namespace ceo190K {
                 }
             } finally {
                 // The request is released on every path, including the error paths.
-                request.r();
+                request.Release();
             }
         }
         /// <summary>

@@ -51,12 +51,12 @@ namespace ceo190K {
             // Slot order: {4} paging view, {5} restriction, {6} sort order. This follows the
             // element order inside FindFolder, so a slot must not be moved without its element.
             string requestTemplate = "<?xml version=\"1.0\" encoding=\"utf-8\"?>\r\n<soap:Envelope xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"\r\n  xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\"\r\n  xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\">\r\n  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{8}  </soap:Header>\r\n  <soap:Body>\r\n    <m:FindFolder Traversal=\"{1}\" >\r\n      <m:FolderShape>\r\n        <t:BaseShape>{2}</t:BaseShape>\r\n{3}      </m:FolderShape>\r\n{4}{5}{6}      <m:ParentFolderIds>\r\n{7}      </m:ParentFolderIds>\r\n    </m:FindFolder>\r\n  </soap:Body>\r\n</soap:Envelope>";
-            request.r(AL.Format(requestTemplate, new string[] { platform, traversal, baseShape, additionalProperties, pagingView, restriction, sortOrder, parentFolderIds, impersonationHeader }));
+            request.SetBody(AL.Format(requestTemplate, new string[] { platform, traversal, baseShape, additionalProperties, pagingView, restriction, sortOrder, parentFolderIds, impersonationHeader }));
             string response = "";
             try {
                 try {
                     response = new HttpRequestRunner().m(request);
-                    string contentType = request.M();
+                    string contentType = request.ResponseContentType();
                     if (contentType.ToLower().Contains("xml")) {
                         parser.V(contentType);
                     } else {
@@ -125,7 +125,7 @@ namespace ceo190K {
                     throw new WrappedOperationException(ex);
                 }
             } finally {
-                request.r();
+                request.Release();
             }
         }
         private string BuildPagingView(int offset, int pageSize) {

@@ -99,12 +99,12 @@ namespace ceo190K  {
 			request = new HttpExchange(m);
 			// Slot order matters: {4} view, {5} restriction and {6} sort order come before
 			// ParentFolderIds, and {8} impersonation goes inside the SOAP header.
-			request.r(AL.Format("<?xml version=\"1.0\" encoding=\"utf-8\"?>\r\n<soap:Envelope xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"\r\n               xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\"\r\n               xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\"\r\n               xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\">\r\n  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{8}  </soap:Header>\r\n  <soap:Body>\r\n    <m:FindItem Traversal=\"{1}\">\r\n      <m:ItemShape>\r\n        <t:BaseShape>{2}</t:BaseShape>\r\n{3}      </m:ItemShape>\r\n{4}{5}{6}      <m:ParentFolderIds>\r\n{7}      </m:ParentFolderIds>\r\n    </m:FindItem>\r\n  </soap:Body>\r\n</soap:Envelope>", new String[] {serverVersion, traversal, baseShape, additionalProperties, pagingView, restriction, sortOrderXml, folderIds, impersonation}));
+			request.SetBody(AL.Format("<?xml version=\"1.0\" encoding=\"utf-8\"?>\r\n<soap:Envelope xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"\r\n               xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\"\r\n               xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\"\r\n               xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\">\r\n  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{8}  </soap:Header>\r\n  <soap:Body>\r\n    <m:FindItem Traversal=\"{1}\">\r\n      <m:ItemShape>\r\n        <t:BaseShape>{2}</t:BaseShape>\r\n{3}      </m:ItemShape>\r\n{4}{5}{6}      <m:ParentFolderIds>\r\n{7}      </m:ParentFolderIds>\r\n    </m:FindItem>\r\n  </soap:Body>\r\n</soap:Envelope>", new String[] {serverVersion, traversal, baseShape, additionalProperties, pagingView, restriction, sortOrderXml, folderIds, impersonation}));
 
 			response = "";
 			try {
 				response = new HttpRequestRunner().m(request);
-				contentType = request.M();
+				contentType = request.ResponseContentType();
 				
 				// Sanity check the response to make sure it is xml
 				if (contentType.ToLower().Contains("xml")) {
@@ -162,7 +162,7 @@ namespace ceo190K  {
 			finally {
 				// Runs whether the call succeeds or fails, so the request is always finished even
 				// when an error is rethrown.
-				request.r();
+				request.Release();
 			}
 		}
 		

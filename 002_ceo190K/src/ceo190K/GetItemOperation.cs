@@ -95,7 +95,7 @@ namespace ceo190K
          if (!(platform.Contains("2007")))
          {
 
-            var_IN.r(AL.Format(
+            var_IN.SetBody(AL.Format(
 @"<?xml version=""1.0"" encoding=""utf-8""?>
 <soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""
                xmlns:t=""http://schemas.microsoft.com/exchange/services/2006/types""
@@ -122,7 +122,7 @@ namespace ceo190K
          else
          {
             // Exchange 2007 does not support FilterHtmlContent and ConvertHtmlCodePageToUTF8
-            var_IN.r(AL.Format(
+            var_IN.SetBody(AL.Format(
 @"<?xml version=""1.0"" encoding=""utf-8""?>
 <soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""
                xmlns:t=""http://schemas.microsoft.com/exchange/services/2006/types""
@@ -154,7 +154,7 @@ namespace ceo190K
             // "xml" in it has already been sent when the 500 error is thrown.
             fullResponse = new HttpRequestRunner().m(var_IN);
 
-            string requestString = var_IN.M();
+            string requestString = var_IN.ResponseContentType();
             if (requestString.ToLower().Contains("xml"))
             {
                writer.V(requestString);
@@ -328,7 +328,7 @@ namespace ceo190K
          finally 
          {
             // The request object is reset on every exit, including when an error is thrown.
-            var_IN.r();
+            var_IN.Release();
          }
       }
       /// <summary>

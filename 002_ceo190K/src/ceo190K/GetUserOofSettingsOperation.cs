@@ -36,7 +36,7 @@ namespace ceo190K
 
             HttpExchange var_IN = new HttpExchange(m);
 
-            var_IN.r(AL.Format(@"<?xml version=""1.0"" encoding=""utf-8""?>
+            var_IN.SetBody(AL.Format(@"<?xml version=""1.0"" encoding=""utf-8""?>
 <soap:Envelope xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"" 
                xmlns:xsd=""http://www.w3.org/2001/XMLSchema"" 
                xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""
@@ -56,7 +56,7 @@ namespace ceo190K
             {
                 responseString = new HttpRequestRunner().m(var_IN);
 
-                string requestString = var_IN.M();
+                string requestString = var_IN.ResponseContentType();
                 if (requestString.ToLower().Contains("xml"))
                 {
                     writer.V(requestString);
@@ -130,7 +130,7 @@ namespace ceo190K
             }
             finally
             {
-                var_IN.r();
+                var_IN.Release();
             }
         }
 

@@ -50,13 +50,13 @@ internal class GraphJsonProcedure:ODataRequestBuilder,IOperation{
     HttpExchange client=new HttpExchange(request);
 
     if(!AL.IsNullOrEmpty(M)){
-	    client.r(M);
+	    client.SetBody(M);
     }
 
     try{
       Q=new HttpRequestRunner().H(client,f);
     }finally{
-			client.r();
+			client.Release();
     }
   }
   

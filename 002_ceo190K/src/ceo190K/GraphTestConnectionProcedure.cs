@@ -33,11 +33,11 @@ namespace ceo190K
             r1.SetUrl(uri);
             try
             {
-                pingD.y();
+                pingD.SendForText();
             }
             finally
             {
-                pingD.r();
+                pingD.Release();
             }
         }
 

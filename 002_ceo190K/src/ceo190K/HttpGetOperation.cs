@@ -41,15 +41,15 @@ namespace ceo190K {
 			HttpExchange client = new HttpExchange(request);
 			HttpRequestRunner reader = new HttpRequestRunner();
 			reader.T(client, "GET");
-			cookies = client.k();
-			headers = client.F();
+			cookies = client.Cookies();
+			headers = client.ResponseHeaders();
 			string content = reader.T();
-			context.SetOutput("statuscode", client.x());
+			context.SetOutput("statuscode", client.StatusLine());
 			context.SetOutput("rss:guid", HttpOperationHelpers.x(content));
-			check = client.S().Equals("") || client.L().Equals("");
+			check = client.Issuer().Equals("") || client.Subject().Equals("");
 			if (!check) {
-				context.SetOutput("ssl:issuer", client.S());
-				context.SetOutput("ssl:subject", client.L());
+				context.SetOutput("ssl:issuer", client.Issuer());
+				context.SetOutput("ssl:subject", client.Subject());
 			}
 
 			HttpOperationHelpers.u(context, cookies);

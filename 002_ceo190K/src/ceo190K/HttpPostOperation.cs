@@ -61,14 +61,14 @@ namespace ceo190K {
 							check = !value.StartsWith("file:///");
 							if (!check) {
 								try {
-									client.Q(name, AL.ReadAllBytes((IByteSource)new FileByteSource(StringHelpers.Substring(value, "file:///".Length))));
+									client.AddFormBytes(name, AL.ReadAllBytes((IByteSource)new FileByteSource(StringHelpers.Substring(value, "file:///".Length))));
 								}
 								catch (Exception ) {
 									throw new WrappedOperationException("Unable to open the file.");
 								}
 							}
 							else {
-								client.D(name, value);
+								client.AddFormField(name, value);
 							}
 						}
 						else {
@@ -135,7 +135,7 @@ namespace ceo190K {
 
 			check = body.Length() <= 0;
 			if (!check) {
-				client.r(body.ToString());
+				client.SetBody(body.ToString());
 			}
 
 			check = AL.IsNullOrEmpty(version) || !version.Equals("1.0") && !version.Equals("2.0");
@@ -144,7 +144,7 @@ namespace ceo190K {
 				oauth.Pw(contentType);
 				check = body.Length() <= 0;
 				if (!check) {
-					oauth.Pt(client.p());
+					oauth.Pt(client.Body());
 				}
 
 				request.SetHeader("Authorization", OAuthSigner.V(oauth, method, request.sz()));
@@ -152,16 +152,16 @@ namespace ceo190K {
 
 			request.SetContentType(contentType);
 			string content = new HttpRequestRunner().H(client, method);
-			context.SetOutput("statuscode", client.x());
+			context.SetOutput("statuscode", client.StatusLine());
 			context.SetOutput("rss:guid", HttpOperationHelpers.x(content));
-			check = client.S().Equals("") || client.L().Equals("");
+			check = client.Issuer().Equals("") || client.Subject().Equals("");
 			if (!check) {
-				context.SetOutput("ssl:issuer", client.S());
-				context.SetOutput("ssl:subject", client.L());
+				context.SetOutput("ssl:issuer", client.Issuer());
+				context.SetOutput("ssl:subject", client.Subject());
 			}
 
-			OrderedNameMap cookies = client.k();
-			OrderedNameMap headers = client.F();
+			OrderedNameMap cookies = client.Cookies();
+			OrderedNameMap headers = client.ResponseHeaders();
 			HttpOperationHelpers.u(context, cookies);
 			HttpOperationHelpers.x(context, headers);
 			context.SetOutput("content", content);

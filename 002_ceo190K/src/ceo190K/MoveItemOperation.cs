@@ -50,7 +50,7 @@ namespace ceo190K
             {
             // set up request based on distinguished folder name
             folderName = folderNameLower;
-            var_IN.r(AL.Format(@"<?xml version=""1.0"" encoding=""utf-8""?>
+            var_IN.SetBody(AL.Format(@"<?xml version=""1.0"" encoding=""utf-8""?>
 <soap:Envelope xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance""
                xmlns:m=""http://schemas.microsoft.com/exchange/services/2006/messages""
                xmlns:t=""http://schemas.microsoft.com/exchange/services/2006/types""
@@ -76,7 +76,7 @@ namespace ceo190K
             // get folder ID based on folder display name
             folderName = GetFolderID(mirorelBox, platform);
             // set up request based on folder ID
-            var_IN.r(AL.Format(@"<?xml version=""1.0"" encoding=""utf-8""?>
+            var_IN.SetBody(AL.Format(@"<?xml version=""1.0"" encoding=""utf-8""?>
 <soap:Envelope xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance""
                xmlns:m=""http://schemas.microsoft.com/exchange/services/2006/messages""
                xmlns:t=""http://schemas.microsoft.com/exchange/services/2006/types""
@@ -106,7 +106,7 @@ namespace ceo190K
          {
             responseString = new HttpRequestRunner().m(var_IN);
 
-            string requestString = var_IN.M();
+            string requestString = var_IN.ResponseContentType();
             if (requestString.ToLower().Contains("xml"))
             {
                writer.V(requestString);
@@ -146,7 +146,7 @@ namespace ceo190K
          }
          finally 
          {
-            var_IN.r();
+            var_IN.Release();
          }
 
          // The box is finished only after a successful move; an error leaves through the catch

@@ -714,8 +714,8 @@ namespace ceo190K {
             OrderedNameMap cookies = null;
             int index;
             if (this.captureHeaders) {
-                headers = this.connection.F();
-                cookies = this.connection.k();
+                headers = this.connection.ResponseHeaders();
+                cookies = this.connection.Cookies();
                 this.captureHeaders = false;
             }
             index = 0;

@@ -301,13 +301,13 @@ namespace ceo190K {
                         response = SendRequest(url,postData,request,reader,"POST",false,"");
                     }
                     HttpExchange http = response.L;
-                    if(http.F().ContainsKey("etag")) {
-                        dfv.SetOutput("entry:entry_etag",(string)http.F().Get("etag"));
+                    if(http.ResponseHeaders().ContainsKey("etag")) {
+                        dfv.SetOutput("entry:entry_etag",(string)http.ResponseHeaders().Get("etag"));
                     }
 
                     if(http.W() == 204) {
-                        if(http.F().ContainsKey("odata-entityid")) {
-                            dfv.SetOutput("id",(string)http.F().Get("odata-entityid"));
+                        if(http.ResponseHeaders().ContainsKey("odata-entityid")) {
+                            dfv.SetOutput("id",(string)http.ResponseHeaders().Get("odata-entityid"));
                         }
                         dfv.Publish();
                     }
@@ -552,7 +552,7 @@ namespace ceo190K {
                     }
                     SentRequest response = SendRequest(linksUrl,"",request,null,"GET",true,"");
 
-                    string contentType = response.L.M();
+                    string contentType = response.L.ResponseContentType();
 
                     SimpleList<string> repeatPaths = new SimpleList<string>();
                     OrderedNameMap columns = new OrderedNameMap();
@@ -798,7 +798,7 @@ namespace ceo190K {
                         }
                         request.SetUrl(url);
                         result.L = http = new HttpExchange(request);
-                        http.r(body);
+                        http.SetBody(body);
 
                         if(reader != null) {
                             if(AL.ParseBool(dfv.GetInput("addHeadersToOutput"),false)) {
@@ -818,7 +818,7 @@ namespace ceo190K {
                             HttpRequestRunner client = new HttpRequestRunner();
                             result.F = client.B(http,method,dfv.GetInput("charset"));
                         }else{
-                            http.j(method);
+                            http.SendToListener(method);
                         }
                     }catch(OperationException ex) {
                         if(http.W() == 404 && "id".Equals(mode)) { 
@@ -838,7 +838,7 @@ namespace ceo190K {
                         }
                     }finally {
                         if(http != null) {
-                            http.r();
+                            http.Release();
                         }
                     }
 

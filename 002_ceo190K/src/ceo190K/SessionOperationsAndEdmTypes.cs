@@ -22,7 +22,7 @@ namespace ceo190K {
       // no leading separator. The logout and other calls in the same context read them back from
       // "cookies".
       TextBuilder cookies = new TextBuilder();
-      OrderedNameMap cookieStore = T.k();
+      OrderedNameMap cookieStore = T.Cookies();
 
       for (KeyCursor keys = cookieStore.GetKeyCursor(); keys.MoveNext(); ) {
         String key = (String) keys.Key();
@@ -227,7 +227,7 @@ namespace ceo190K {
     internal ResponseStreamHandler(IResponseReader a, HttpExchange e, string f) : base() {
       reader = a;
       parser = e;
-      parser.S(this);
+      parser.SetListener(this);
       if (!AL.IsNullOrEmpty(f)) {
         requiredHeader = StringHelpers.Substring(f, 0, f.IndexOf(':'));
         requiredValue = StringHelpers.Substring(f, f.IndexOf(':') + 1).Trim();
@@ -344,7 +344,7 @@ namespace ceo190K {
         decoder.Decode(buffer, 0, length);
         // The parser is only driven while the reader does not report itself done.
         if (!reader.ga()) {
-          parser.j();
+          parser.Parse();
         }
       }
       catch (OperationException e) {

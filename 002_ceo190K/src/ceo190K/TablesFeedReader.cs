@@ -284,8 +284,8 @@ namespace ceo190K {
 					SetValue("contenttype", dfx);
 					OrderedNameMap headers = null, cookies = null;
 					if (bulkMode) {
-						headers = contentStream.F();
-						cookies = contentStream.k();
+						headers = contentStream.ResponseHeaders();
+						cookies = contentStream.Cookies();
 						bulkMode = false;
 					}
 					// Header positions are 1-based; the cookies entry takes the next position

@@ -71,12 +71,12 @@ namespace ceo190K {
             // field path.
             string attributes = BuildUpdateAttributes(folderName);
             HttpExchange request = new HttpExchange(base.m);
-            request.r(AL.Format(envelope, platform, attributes, itemId, changeKey, updates, impersonationHeader));
+            request.SetBody(AL.Format(envelope, platform, attributes, itemId, changeKey, updates, impersonationHeader));
             string response = "";
             try {
                 try {
                     response = new HttpRequestRunner().m(request);
-                    string responseXml = request.M();
+                    string responseXml = request.ResponseContentType();
                     // Any response body that does not contain "xml" (case-insensitive) is rejected
                     // as a 500 error before the result is parsed.
                     if (responseXml.ToLower().Contains("xml")) {
@@ -129,7 +129,7 @@ namespace ceo190K {
             } finally {
                 // The request is released on every path, including success, error responses and
                 // faults.
-                request.r();
+                request.Release();
             }
 
 

@@ -67,14 +67,14 @@ namespace ceo190K {
       HttpExchange xtw = new HttpExchange(m);
       // Version, item id and change key are escaped because they go inside XML attributes; the
       // folder block and impersonation header are inserted as given.
-      xtw.r(string.Format(SOAP, System.Security.SecurityElement.Escape(exchangeVersion), saveItemToFolder.ToString().ToLower(), System.Security.SecurityElement.Escape(itemId), System.Security.SecurityElement.Escape(itemChangeKey), savedItemFolder, impersonation));
+      xtw.SetBody(string.Format(SOAP, System.Security.SecurityElement.Escape(exchangeVersion), saveItemToFolder.ToString().ToLower(), System.Security.SecurityElement.Escape(itemId), System.Security.SecurityElement.Escape(itemChangeKey), savedItemFolder, impersonation));
 
       string xml = "";
       try {
         // The parsed body is kept in xml so the catch block can still look for a SOAP fault if a
         // later step throws.
         xml = new HttpRequestRunner().m(xtw);
-        string tempDirty = xtw.M();
+        string tempDirty = xtw.ResponseContentType();
 
         // A reply that does not mention "xml" anywhere, such as an HTML error page, is rejected as
         // a 500 error instead of being parsed.
@@ -115,7 +115,7 @@ namespace ceo190K {
       }
       finally {
         // The request is closed on every path, including success and rethrow.
-        xtw.r();
+        xtw.Release();
       }
     }
     #region SOAP

@@ -40,12 +40,12 @@ namespace ceo190K {
       HttpExchange xtw = new HttpExchange(m);
       // Version, folder id and change key are escaped for the XML attributes; the update block is
       // built by XPathBuilder and the impersonation header is inserted as given.
-      xtw.r(string.Format(SOAP, System.Security.SecurityElement.Escape(exchangeVersion), conflictResolution, System.Security.SecurityElement.Escape(folderId), System.Security.SecurityElement.Escape(folderChangeKey), updateFields, impersonation));
+      xtw.SetBody(string.Format(SOAP, System.Security.SecurityElement.Escape(exchangeVersion), conflictResolution, System.Security.SecurityElement.Escape(folderId), System.Security.SecurityElement.Escape(folderChangeKey), updateFields, impersonation));
 
       string xml = "";
       try {
         xml = new HttpRequestRunner().m(xtw);
-        string tempDirty = xtw.M();
+        string tempDirty = xtw.ResponseContentType();
 
         if (tempDirty.ToLower().Contains("xml")) {
           log.V(tempDirty);
@@ -98,7 +98,7 @@ namespace ceo190K {
       }
       finally {
         // The request is closed on every path.
-        xtw.r();
+        xtw.Release();
       }
     }
 

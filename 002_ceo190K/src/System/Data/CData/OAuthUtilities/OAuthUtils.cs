@@ -788,10 +788,10 @@ namespace System.Data.CData.OAuthUtilities {
 				// The Authorization header is cleared after the request.
 				HttpConfigObj.SetAuthorization("Basic " + AL.Utf8Base64(ConsumerKey + ":" + ConsumerSecret)); 
 			}
-			HttpPostData.S((IResponseEvents)new NullOAuthEventHandler());
+			HttpPostData.SetListener((IResponseEvents)new NullOAuthEventHandler());
 			if(!AL.IsNullOrEmpty(DataForm))
 			{
-				HttpPostData.r(DataForm);
+				HttpPostData.SetBody(DataForm);
 				HttpConfigObj.SetContentType(FormContentType);
 			}
 			if (Headers != null) {
@@ -929,9 +929,9 @@ namespace System.Data.CData.OAuthUtilities {
 
 				// Drops the trailing '&'. With no parameters, the body is empty.
 				if (sb.Length() > 0) {
-					HttpPostData.r(StringHelpers.Substring(sb, 0, sb.Length() - 1));
+					HttpPostData.SetBody(StringHelpers.Substring(sb, 0, sb.Length() - 1));
 				}else {
-					HttpPostData.r("");
+					HttpPostData.SetBody("");
 				}
 
 				HttpConfigObj.SetContentType("application/x-www-form-urlencoded");
@@ -942,12 +942,12 @@ namespace System.Data.CData.OAuthUtilities {
 			}
 			finally{
 				// The request text is saved before r() clears the post data.
-				m_Request = HttpPostData.M();
+				m_Request = HttpPostData.ResponseContentType();
 				// A Basic header must not carry over onto later calls that reuse this config.
 				if( UsingBasicAuth) {
 					HttpConfigObj.SetAuthorization("");
 				}
-				HttpPostData.r();
+				HttpPostData.Release();
 			}
 		}
 
@@ -1000,12 +1000,12 @@ namespace System.Data.CData.OAuthUtilities {
 
 			HttpRequestSettings HttpConfigObj = GetHTTPConfigObj(m_Config);
 			HttpExchange HttpPostData = new HttpExchange(HttpConfigObj);
-			HttpPostData.S((IResponseEvents)new NullOAuthEventHandler());
+			HttpPostData.SetListener((IResponseEvents)new NullOAuthEventHandler());
 			try{
 				Send2LeggedRequest(RequestTokenURL, HttpConfigObj, HttpPostData);
 			} finally{
-				m_Request = HttpPostData.M();
-				HttpPostData.r();
+				m_Request = HttpPostData.ResponseContentType();
+				HttpPostData.Release();
 			}
 		}
 
@@ -1114,13 +1114,13 @@ namespace System.Data.CData.OAuthUtilities {
 				String Key = (String)Iter.Key();
 				sb.Append("&" + Key + "=" + AL.EscapeUrl((string)extraParams.Get(Key)));
 			}
-			HttpPostData.r(sb.ToString());
+			HttpPostData.SetBody(sb.ToString());
 			HttpConfigObj.SetContentType("application/x-www-form-urlencoded");
 			try{
 				Send2LeggedRequest(TokenURL, HttpConfigObj, HttpPostData);
 			} finally{
-				m_Request = HttpPostData.M();
-				HttpPostData.r();
+				m_Request = HttpPostData.ResponseContentType();
+				HttpPostData.Release();
 			}
 		}
 
