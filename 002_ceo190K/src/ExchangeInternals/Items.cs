@@ -233,7 +233,7 @@ namespace ceo190K {
 		}
 	}
 
-	/// <summary>A published item; D gives its response view.</summary>
+	/// <summary>A published item; View gives its response view.</summary>
 	internal class PublishedItem : OperationItem {
 		public PublishedItem() { }
 
@@ -244,14 +244,14 @@ namespace ceo190K {
 			}
 		}
 
-		public ItemView D() {
+		public ItemView View() {
 			return new ItemView(this);
 		}
 	}
 
 	/// <summary>
-	/// The response view of an item: Q reads a value, ReplaceAttribute sets one, x counts the values of a name
-	/// (name or name#1..n), u lists the names that match a '*' pattern or else the values of a name.
+	/// The response view of an item: GetAttribute reads a value, ReplaceAttribute sets one, Count counts the values of a name
+	/// (name or name#1..n), Values lists the names that match a '*' pattern or else the values of a name.
 	/// </summary>
 	internal class ItemView {
 		private readonly OperationItem item;
@@ -271,17 +271,17 @@ namespace ceo190K {
 		internal OperationItem Item {
 			get { return item; }
 		}
-		public string Q(string name) {
+		public string GetAttribute(string name) {
 			return item.GetAttribute(name);
 		}
 		public void ReplaceAttribute(string name, string value) {
 			item.ReplaceAttribute(name, value);
 		}
-		public int x(string name) {
+		public int Count(string name) {
 			int count = item.CountIndexed(name);
 			return count > 0 ? count : (item.Has(name) ? 1 : 0);
 		}
-		public ObjectList u(string pattern) {
+		public ObjectList Values(string pattern) {
 			ObjectList found = new ObjectList();
 			if (pattern.IndexOf('*') >= 0) {
 				foreach (string name in item.NamesMatching(pattern)) {

@@ -370,7 +370,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 	private string ResolveRecurringValue(int index,ItemView response,string prefix,string value){
 		//now make the call to scan the returned elements - there is always a structure existing before now 
 		string result=value;
-		string typeValue=response.Q(prefix+":"+recurringTypeElements[index]);//find the counterpart xml element 
+		string typeValue=response.GetAttribute(prefix+":"+recurringTypeElements[index]);//find the counterpart xml element 
 	 	if(!AL.IsNullOrEmpty(typeValue) && StringHelpers.EqualsIgnoreCase(typeValue,recurringMasterValues[index])){
 		 	result=recurringValues[index];
 		}
@@ -388,16 +388,16 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     for(int index=0;index<e.Size() && !done;index++){
       ItemView response=(ItemView)e.Get(index);
       // A response that carries TotalItemsInView is paging metadata, not a row.
-      if(!AL.IsNullOrEmpty(response.Q("TotalItemsInView"))){
+      if(!AL.IsNullOrEmpty(response.GetAttribute("TotalItemsInView"))){
       
-        pagingOffset=response.Q("IndexedPagingOffset");
-        totalInView=response.Q("TotalItemsInView");
-        includesLast=response.Q("IncludesLastItemInRange");
+        pagingOffset=response.GetAttribute("IndexedPagingOffset");
+        totalInView=response.GetAttribute("TotalItemsInView");
+        includesLast=response.GetAttribute("IncludesLastItemInRange");
         
       }else{
 
        //check the schema to ensure it matches the response structure
-        ObjectList elements=response.u("ews:*");
+        ObjectList elements=response.Values("ews:*");
         for(int position=0;position<elements.Size();position++){
           string name=(string)elements.Get(position);//the xml items are 4 prefixed 
           name=StringHelpers.Substring(name,4);//remove leading ews:
@@ -406,15 +406,15 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 						string value="";
             // A repeated element is published as several "column#" values instead of a single
             // value.
-            if(response.x(name)>1){
-              ObjectList values=response.u(name);
+            if(response.Count(name)>1){
+              ObjectList values=response.Values(name);
               foreach(var item in values){             
                   context.SetOutput(AL.ColumnOutputName(column+"#"),item.ToString());
               }
             }else{
 	            //as we use a select * - return any with an ex_ prefix also (has been seen coming back where you get the category values back as well as the categories collection
 	            int recurringIndex=ExchangeProcedureBase.m(v,column);
-	            if (recurringIndex > -1) { value = ResolveRecurringValue(recurringIndex, response, "ews", value); } else { value = response.Q("ews:" + name); }            	
+	            if (recurringIndex > -1) { value = ResolveRecurringValue(recurringIndex, response, "ews", value); } else { value = response.GetAttribute("ews:" + name); }            	
 							context.SetOutput(AL.ColumnOutputName(column),value);
 						}
           }
@@ -450,15 +450,15 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 	    string includesLast="";
 		for(int index=0;index<e.Size() && !done;index++){
 	      ItemView response=((ItemView)e.Get(index));
-	      if(!AL.IsNullOrEmpty(response.Q("TotalItemsInView"))){
+	      if(!AL.IsNullOrEmpty(response.GetAttribute("TotalItemsInView"))){
 	      
-	        pagingOffset=response.Q("IndexedPagingOffset");
-	        totalInView=response.Q("TotalItemsInView");
-	        includesLast=response.Q("IncludesLastItemInRange");
+	        pagingOffset=response.GetAttribute("IndexedPagingOffset");
+	        totalInView=response.GetAttribute("TotalItemsInView");
+	        includesLast=response.GetAttribute("IncludesLastItemInRange");
 	        
 	      }else{
 			//get the names from the response
-			ObjectList names=response.u("*");
+			ObjectList names=response.Values("*");
 			for(int position=0;position<names.Size();position++){
 				string name=(string)names.Get(position);
 				// Only names with both a prefix and a path separator can map to an indexed xpath.
@@ -500,9 +500,9 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     string key;
     // This branch handles a collection marker whose value names a known column. A trailing digit
     // in the value becomes a zero-based index, so "...3" gives "[2]".
-    if(name.Contains("@key") && xpathIndex.ContainsValue(response.Q(name).ToLower())){
+    if(name.Contains("@key") && xpathIndex.ContainsValue(response.GetAttribute(name).ToLower())){
       //this is a collection
-		  string keyValue=response.Q(name);
+		  string keyValue=response.GetAttribute(name);
       name=name.Replace("@key","");
       if(AL.IsDigits(StringHelpers.Substring(name,name.LastIndexOf('_')).Replace("_",""))){
 		    name=StringHelpers.Substring(name,0,name.LastIndexOf("_"));
@@ -517,7 +517,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
       
     }else if(names.Contains(StringHelpers.Substring(name,0, name.LastIndexOf('_'))+"@key")){
       //this is a previously discovered collection, so append the key found
-      string parentKey=response.Q(StringHelpers.Substring(name,0, name.LastIndexOf('_'))+"@key").ToLower();
+      string parentKey=response.GetAttribute(StringHelpers.Substring(name,0, name.LastIndexOf('_'))+"@key").ToLower();
       //get the base index
       string baseName=StringHelpers.Substring(name,0, name.LastIndexOf("_"));
       if(AL.IsDigits(StringHelpers.Substring(baseName,baseName.LastIndexOf('_')).Replace("_",""))){
@@ -540,7 +540,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
   }
   
   private string GetIndexedValue(string name,ItemView response){
-    if(name.Contains("@key") && xpathIndex.ContainsValue(response.Q(name).ToLower())){
+    if(name.Contains("@key") && xpathIndex.ContainsValue(response.GetAttribute(name).ToLower())){
       name=name.Replace("@key","");    
       int index=0;
       if(AL.IsDigits(StringHelpers.Substring(name,name.LastIndexOf('_')).Replace("_",""))){
@@ -548,16 +548,16 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 		    name=StringHelpers.Substring(name,0,name.LastIndexOf("_"));
       }
       // Indexed values are stored one-based: a suffix of _0 reads "name#1".
-      return response.Q(name+"#"+(++index));
+      return response.GetAttribute(name+"#"+(++index));
     }else{
-      return response.Q(name);
+      return response.GetAttribute(name);
     }  
   
 	}
   
   private string ResolveColumnName(string name,string key,ItemView response){
-    if(name.Contains("@key") && xpathIndex.ContainsValue(response.Q(name).ToLower())){
-      return response.Q(name);
+    if(name.Contains("@key") && xpathIndex.ContainsValue(response.GetAttribute(name).ToLower())){
+      return response.GetAttribute(name);
     }else{
       // The column is found through xpathIndex and then columnNames, so the key must match one
       // that was registered in Run().
@@ -631,10 +631,10 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
   }
 
   public void Receive(OperationItem result){
-    ItemView response=((PublishedItem)result).D();//we need to serialise to a reponses object
+    ItemView response=((PublishedItem)result).View();//we need to serialise to a reponses object
     // A Folders query with no ews elements is not added as a row. Every other response is always
     // kept.
-    if(!base.c.ToLower().Equals("folders")||response.u("ews:*").Size()>0){//ensure we preserve folder values if we have have got a result - that way we can see that nothing is in them!
+    if(!base.c.ToLower().Equals("folders")||response.Values("ews:*").Size()>0){//ensure we preserve folder values if we have have got a result - that way we can see that nothing is in them!
     //search the responses for collections that we wish to simplify for the actual complex datatype collection
     //for recurrence style items, the recurrence object ends up looking like this
     //we have to find the complex structures that become arrays (they do when when there is more than one)
@@ -651,7 +651,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     //------------------------
     
     //if we get two, or find the recurrence type and duration we can start munging
-    ObjectList recurrences=response.u("recurrence_*recurrence"); 
+    ObjectList recurrences=response.Values("recurrence_*recurrence"); 
 
     // Exactly two recurrence child elements mean one type plus one duration, in either order. The
     // two checks below cover both orders.
@@ -696,7 +696,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 		}
 
 		//last parentfoldername
-		string parentFolderName=response.Q("parentfoldername");
+		string parentFolderName=response.GetAttribute("parentfoldername");
 		if(!AL.IsNullOrEmpty(parentFolderName)){
 			response.ReplaceAttribute("ews:ParentFolderName",parentFolderName);
 		}
