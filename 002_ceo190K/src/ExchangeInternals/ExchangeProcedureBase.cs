@@ -4,7 +4,7 @@ using EvdeFen.Sql;
 
 namespace ceo190K {
 	/// <summary>
-	/// The base of the Exchange procedures (SELECT, ADD, UPDATE, DELETE, ...). B reads what the
+	/// The base of the Exchange procedures (SELECT, ADD, UPDATE, DELETE, ...). Initialize reads what the
 	/// procedure runs on from its context: the data connection ("connection"), the parsed query
 	/// ("query"), its table and the table's columns; r is the input handed to the EWS operation,
 	/// a copy of the context's input, and e collects the responses the operation returns.
@@ -21,7 +21,7 @@ namespace ceo190K {
 		/// <summary>The read-only columns of the table, which updates leave out.</summary>
 		protected internal string[] P = new string[0];
 
-		protected internal void B(OperationContext context, bool hasTable) {
+		protected internal void Initialize(OperationContext context, bool hasTable) {
 			w = context;
 			y = (IDataConnection)context.GetObject("connection");
 			O = (SqlParser)context.GetObject("query");
@@ -45,12 +45,12 @@ namespace ceo190K {
 		}
 
 		/// <summary>The path of a table's items in an EWS response, such as "/Items/CalendarItem".</summary>
-		public static string N(string table) {
+		public static string ItemsPath(string table) {
 			return new EwsOperationBase().A(table);
 		}
 
 		/// <summary>The position of a name in a list, case ignored; -1 when absent.</summary>
-		public static int m(string[] names, string name) {
+		public static int IndexOfName(string[] names, string name) {
 			for (int i = 0; i < names.Length; i++) {
 				if (StringHelpers.EqualsIgnoreCase(names[i], name)) {
 					return i;
@@ -63,7 +63,7 @@ namespace ceo190K {
 		/// The data type name a column is sent with: "edm.datetime" and "edm.time" for dates and
 		/// times, else the column's own type name ("string", "bool", "int", "aggregate").
 		/// </summary>
-		public static string G(ColumnInfo column) {
+		public static string SentTypeName(ColumnInfo column) {
 			switch (column.GetDataType()) {
 				case ColumnInfo.DATA_TYPE_TIMESTAMP:
 				case ColumnInfo.DATA_TYPE_DATE:
@@ -76,7 +76,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>The ids of the items a FindItem with this restriction returns, joined by commas.</summary>
-		protected internal string x(string table, string filter) {
+		protected internal string FindItemIds(string table, string filter) {
 			OperationItem request = w.NewItem();
 			AL.CopyAttributes(r, request, true);
 			request.ReplaceAttribute("foldername", table.ToLower());
@@ -94,14 +94,14 @@ namespace ceo190K {
 		}
 
 		/// <summary>The change key of one item, read with GetItem.</summary>
-		protected internal string j(string table, string itemId) {
+		protected internal string GetItemChangeKey(string table, string itemId) {
 			OperationItem request = w.NewItem();
 			AL.CopyAttributes(r, request, true);
 			request.ReplaceAttribute("foldername", table.ToLower());
 			request.ReplaceAttribute("itemid", itemId);
 			request.ReplaceAttribute("select", "ChangeKey");
 			request.SetAttribute("fieldname#", "ChangeKey");
-			request.SetAttribute("fieldotherxpath#", N(table) + "/ItemId@ChangeKey");
+			request.SetAttribute("fieldotherxpath#", ItemsPath(table) + "/ItemId@ChangeKey");
 			request.SetAttribute("fielduri#", "item:ItemId");
 			request.SetAttribute("fieldindex#", "");
 			foreach (OperationItem item in w.RunAndCollect(new GetItemOperation(), request)) {

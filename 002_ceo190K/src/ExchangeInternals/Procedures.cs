@@ -11,7 +11,7 @@ namespace ceo190K {
 
 		public void Run(OperationContext connection) {
 			context = connection;
-			B(context, true);
+			Initialize(context, true);
 			r.SetAttribute("url", context.GetInput("server"));
 			r.SetAttribute("foldername", base.c.ToLower());
 
@@ -22,10 +22,10 @@ namespace ceo190K {
 			string[] names = U.V().ToArray(typeof(string));
 			string[] values = U.H().ToArray(typeof(string));
 			foreach (ColumnInfo column in djh.A()) {
-				int index = m(names, column.GetColumnName());
+				int index = IndexOfName(names, column.GetColumnName());
 				if (index > -1) {
 					string xpath = column.GetExtraInfo("other:XPath");
-					xpath = AL.IsNullOrEmpty(xpath) ? ExchangeProcedureBase.N(base.c) + "/" + names[index] : xpath;
+					xpath = AL.IsNullOrEmpty(xpath) ? ExchangeProcedureBase.ItemsPath(base.c) + "/" + names[index] : xpath;
 					r.SetAttribute("fieldotherxpath#", xpath);
 					r.SetAttribute("fieldotherindex#", AL.DefaultIfEmpty(column.GetExtraInfo("other:FieldIndex"), ""));
 					r.SetAttribute("fieldname#", names[index]);
@@ -68,13 +68,13 @@ namespace ceo190K {
 
 		public void Run(OperationContext connection) {
 			context = connection;
-			B(context, true);
+			Initialize(context, true);
 			r.SetAttribute("url", context.GetInput("server"));
 			r.SetAttribute("foldername", base.c.ToLower());
 
 			string itemIds = context.GetInput("ItemId");
 			if (AL.IsNullOrEmpty(itemIds)) {
-				itemIds = x(base.c, U.B(r));
+				itemIds = FindItemIds(base.c, U.B(r));
 			}
 			if (AL.IsNullOrEmpty(itemIds)) {
 				return;
@@ -82,7 +82,7 @@ namespace ceo190K {
 			string changeKey = U.j();
 			foreach (string itemId in AL.Split(itemIds, true, ',')) {
 				r.ReplaceAttribute("itemid", itemId);
-				r.ReplaceAttribute("itemchangekey", AL.IsNullOrEmpty(changeKey) ? this.j(base.c, itemId) : changeKey);
+				r.ReplaceAttribute("itemchangekey", AL.IsNullOrEmpty(changeKey) ? this.GetItemChangeKey(base.c, itemId) : changeKey);
 				context.Run(new DeleteItemOperation(), r, this);
 			}
 		}

@@ -584,7 +584,7 @@ namespace ceo190K
 										ColumnInfo columnInfo = columnInfos[j];
 										if (columnInfo.GetColumnName() != null && NameComparison.SameName(columnInfo.GetColumnName(), text))
 										{
-											text3 = ExchangeProcedureBase.G(columnInfo);
+											text3 = ExchangeProcedureBase.SentTypeName(columnInfo);
 											text3 = text3.ToLower();
 											text4 = columnInfo.GetExtraInfo("other:fieldURI");
 											text5 = columnInfo.GetExtraInfo("other:fieldIndex");
@@ -821,7 +821,7 @@ namespace ceo190K
 			result = columnInfo.GetExtraInfo("other:DataSourceDataType");
 			if (AL.IsNullOrEmpty(result))
 			{
-				result = ExchangeProcedureBase.G(columnInfo);
+				result = ExchangeProcedureBase.SentTypeName(columnInfo);
 			}
 			return result.ToLower();
 		}

@@ -50,7 +50,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
   /// </summary>
   public void Run(OperationContext connection){
 	  context=connection;
-    B(connection,true);
+    Initialize(connection,true);
     
     //we need the body type
     string bodytype=null;
@@ -141,10 +141,10 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
       string val_folders=AL.DefaultIfEmpty(column.GetExtraInfo("other:fieldfolders"),"");
       
       // A column with no xPath defaults to "<table element>/<column name>".
-      val_xpath=AL.IsNullOrEmpty(val_xpath)?ExchangeProcedureBase.N(base.c)+"/"+val_column:val_xpath;
+      val_xpath=AL.IsNullOrEmpty(val_xpath)?ExchangeProcedureBase.ItemsPath(base.c)+"/"+val_column:val_xpath;
       
       //build the partial response depending upon the xpath
-			if(!select.Equals("*")&&ExchangeProcedureBase.m(AL.Split(select.ToLower(),true,','),val_column.ToLower())<=-1){
+			if(!select.Equals("*")&&ExchangeProcedureBase.IndexOfName(AL.Split(select.ToLower(),true,','),val_column.ToLower())<=-1){
 				continue;
 			}
 			
@@ -231,7 +231,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
       includeContent=false;
     }
     if(operation.Equals(getItemOperation) && !includeContent){
-      itemid=AL.IsNullOrEmpty(context.GetInput("ItemId"))?this.x(base.c,filter):context.GetInput("ItemId");
+      itemid=AL.IsNullOrEmpty(context.GetInput("ItemId"))?this.FindItemIds(base.c,filter):context.GetInput("ItemId");
       if(AL.IsNullOrEmpty(itemid)){//the find gave no item: a GetItem takes at least one id, so there is nothing to read
         return;
       }
@@ -413,7 +413,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
               }
             }else{
 	            //as we use a select * - return any with an ex_ prefix also (has been seen coming back where you get the category values back as well as the categories collection
-	            int recurringIndex=ExchangeProcedureBase.m(v,column);
+	            int recurringIndex=ExchangeProcedureBase.IndexOfName(v,column);
 	            if (recurringIndex > -1) { value = ResolveRecurringValue(recurringIndex, response, "ews", value); } else { value = response.GetAttribute("ews:" + name); }            	
 							context.SetOutput(AL.ColumnOutputName(column),value);
 						}
@@ -470,7 +470,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 						//deal with the odd item within a collection being indexed by id, whilst we normally use name
 						string value=GetIndexedValue(name,response);
 						string column=ResolveColumnName(name,key,response);
-						int recurringIndex=ExchangeProcedureBase.m(v,column);
+						int recurringIndex=ExchangeProcedureBase.IndexOfName(v,column);
 						if (recurringIndex > -1) { value = ResolveRecurringValue(recurringIndex, response, prefix, value); }
 						context.SetOutput(
 							AL.ColumnOutputName(column),

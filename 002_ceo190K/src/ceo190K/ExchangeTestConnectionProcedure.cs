@@ -8,7 +8,7 @@ namespace ceo190K{
 internal class ExchangeTestConnectionProcedure:ExchangeProcedureBase, IOperation,IItemSink{
   public void Run(OperationContext connection){
     w=connection;
-    B(connection,false);
+    Initialize(connection,false);
     
     // The schema is read from a single inbox item fetched with select *, which serves as a sample
     // of the view structure.

@@ -10,7 +10,7 @@ internal class ExchangeUpdateProcedure:ExchangeProcedureBase, IOperation,IItemSi
 
   public void Run(OperationContext connection){
     context=connection;
-    B(context,true);
+    Initialize(context,true);
 		OperationItem referenceSchema=context.NewItem();
 		referenceSchema.SetAttribute("query:table", base.c); 
 		referenceSchema.SetAttribute("connectionobject",y.GetConnectionProperty("connectionobject"));
@@ -23,7 +23,7 @@ internal class ExchangeUpdateProcedure:ExchangeProcedureBase, IOperation,IItemSi
     if(AL.IsNullOrEmpty(changeKey)){
       // If no change key is supplied, one is looked up by ItemId, because the update request needs
       // it.
-      changeKey=this.j(base.c,context.GetInput("ItemId"));
+      changeKey=this.GetItemChangeKey(base.c,context.GetInput("ItemId"));
     }
     r.SetAttribute("itemchangekey",changeKey);
     
@@ -37,17 +37,17 @@ internal class ExchangeUpdateProcedure:ExchangeProcedureBase, IOperation,IItemSi
     
     foreach(ColumnInfo column in djh.A()){//enumerate all column definitions
       string columnName=column.GetColumnName();//the column name
-      int index=m(names,columnName);//the index of the column to be returned
+      int index=IndexOfName(names,columnName);//the index of the column to be returned
       // Read-only columns listed in P are never sent, so an update does not overwrite
       // server-managed fields.
-      if(index>-1&&m(P,columnName)==-1){//search for the column ONLY ONCE - as schema code is universal except for updates, where we need to ignore clobbering out readonly fields
+      if(index>-1&&IndexOfName(P,columnName)==-1){//search for the column ONLY ONCE - as schema code is universal except for updates, where we need to ignore clobbering out readonly fields
 	      string xpath=column.GetExtraInfo("other:XPath");
 	      if(!AL.IsNullOrEmpty(xpath)&&xpath.IndexOf('#')>-1){
 	 	      // The '#' markers are removed from the xpath, since an update writes one value and
 	 	      // not an indexed series.
 	 	      xpath=xpath.Replace("#","");
 	      }
-	      xpath=AL.IsNullOrEmpty(xpath)?ExchangeProcedureBase.N(base.c)+"/"+names[index]:xpath;
+	      xpath=AL.IsNullOrEmpty(xpath)?ExchangeProcedureBase.ItemsPath(base.c)+"/"+names[index]:xpath;
 		    r.SetAttribute("fieldotherxpath#",xpath);
 		    r.SetAttribute("fieldotherindex#",AL.DefaultIfEmpty(column.GetExtraInfo("other:FieldIndex"),""));
 		    r.SetAttribute("fieldotheruri#",column.GetExtraInfo("other:FieldURI"));

@@ -64,7 +64,7 @@ namespace ceo190K
 			_oRequest = req;
 			// Inputs are validated before reading the operation name, because everything below
 			// depends on the request attributes.
-			B(_oRequest, true);
+			Initialize(_oRequest, true);
 
 			string sOperation = _oRequest.GetInput("operationname");
 
@@ -111,12 +111,12 @@ namespace ceo190K
 				{
 					// Only columns both defined on the table and named in the statement are passed
 					// on; unknown names in the statement are ignored.
-					int fieldindex = m(sNamesArray, c.GetColumnName());
+					int fieldindex = IndexOfName(sNamesArray, c.GetColumnName());
 					if (fieldindex > -1)
 					{
 						string fieldotherxpath = c.GetExtraInfo("other:XPath");
 						// If there's no specific xpath, use the default one built from the table and the field name
-						fieldotherxpath = AL.IsNullOrEmpty(fieldotherxpath) ? ExchangeProcedureBase.N(base.c) + @"/" + sNamesArray[fieldindex] : fieldotherxpath;
+						fieldotherxpath = AL.IsNullOrEmpty(fieldotherxpath) ? ExchangeProcedureBase.ItemsPath(base.c) + @"/" + sNamesArray[fieldindex] : fieldotherxpath;
 						// The trailing '#' keys are appended once per matching column, building
 						// parallel lists that the request walks in step.
 						r.SetAttribute("fieldotherxpath#", fieldotherxpath);
@@ -159,12 +159,12 @@ namespace ceo190K
 				// Add any field names and values being changed to the InfoSet
 				foreach (ColumnInfo c in colInfo)
 				{
-					int fieldindex = m(sNamesArray, c.GetColumnName());
+					int fieldindex = IndexOfName(sNamesArray, c.GetColumnName());
 					if (fieldindex > -1)
 					{
 						string fieldotherxpath = c.GetExtraInfo("other:XPath");
 						// If there's no specific xpath, use the default one built from the table and the field name
-						fieldotherxpath = AL.IsNullOrEmpty(fieldotherxpath) ? ExchangeProcedureBase.N(base.c) + @"/" + sNamesArray[fieldindex] : fieldotherxpath;
+						fieldotherxpath = AL.IsNullOrEmpty(fieldotherxpath) ? ExchangeProcedureBase.ItemsPath(base.c) + @"/" + sNamesArray[fieldindex] : fieldotherxpath;
 						r.SetAttribute("fieldotherxpath#", fieldotherxpath);
 						r.SetAttribute("fieldotherindex#", AL.DefaultIfEmpty(c.GetExtraInfo("other:FieldIndex"), ""));
 						r.SetAttribute("fieldotheruri#", c.GetExtraInfo("other:FieldURI"));
@@ -254,7 +254,7 @@ namespace ceo190K
         public void Run(OperationContext req)
 		{
 			_oRequest = req;
-			B(_oRequest, true);
+			Initialize(_oRequest, true);
 
 			if (AL.IsNullOrEmpty(r.GetAttribute("emailaddress")))
 			{
