@@ -6,42 +6,42 @@ namespace ceo190K {
 	/// <summary>
 	/// The base of the Exchange procedures (SELECT, ADD, UPDATE, DELETE, ...). Initialize reads what the
 	/// procedure runs on from its context: the data connection ("connection"), the parsed query
-	/// ("query"), its table and the table's columns; r is the input handed to the EWS operation,
-	/// a copy of the context's input, and e collects the responses the operation returns.
+	/// ("query"), its table and the table's columns; Input is the input handed to the EWS operation,
+	/// a copy of the context's input, and Responses collects the responses the operation returns.
 	/// </summary>
 	internal class ExchangeProcedureBase {
-		protected internal OperationContext w;
-		protected internal IDataConnection y;
-		protected internal SqlParser O;
-		protected internal string c = "";
-		protected internal TableColumns djh = new TableColumns();
-		protected internal EwsRestrictionBuilder U;
-		protected internal OperationItem r;
-		protected internal ObjectList e = new ObjectList();
+		protected internal OperationContext Context;
+		protected internal IDataConnection Connection;
+		protected internal SqlParser Query;
+		protected internal string Table = "";
+		protected internal TableColumns Columns = new TableColumns();
+		protected internal EwsRestrictionBuilder Restriction;
+		protected internal OperationItem Input;
+		protected internal ObjectList Responses = new ObjectList();
 		/// <summary>The read-only columns of the table, which updates leave out.</summary>
-		protected internal string[] P = new string[0];
+		protected internal string[] ReadOnlyColumns = new string[0];
 
 		protected internal void Initialize(OperationContext context, bool hasTable) {
-			w = context;
-			y = (IDataConnection)context.GetObject("connection");
-			O = (SqlParser)context.GetObject("query");
-			r = context.NewItem();
-			AL.CopyAttributes(context.Input(), r, true);
-			if (!hasTable || O == null) {
+			Context = context;
+			Connection = (IDataConnection)context.GetObject("connection");
+			Query = (SqlParser)context.GetObject("query");
+			Input = context.NewItem();
+			AL.CopyAttributes(context.Input(), Input, true);
+			if (!hasTable || Query == null) {
 				return;
 			}
-			SqlStatement statement = O.GetStatement();
-			c = statement.GetTableName();
-			djh = new TableColumns(y.GetColumns(null, null, c));
+			SqlStatement statement = Query.GetStatement();
+			Table = statement.GetTableName();
+			Columns = new TableColumns(Connection.GetColumns(null, null, Table));
 			List<string> readOnly = new List<string>();
-			foreach (ColumnInfo column in djh.A()) {
+			foreach (ColumnInfo column in Columns.A()) {
 				if (column.GetIsReadonly()) {
 					readOnly.Add(column.GetColumnName());
 				}
 			}
-			P = readOnly.ToArray();
-			U = new EwsRestrictionBuilder(statement, djh, O.GetStatementType(), false);
-			U.enhancedSql = AL.ParseBool(y.GetConnectionProperty("supportenhancedsql"), true);
+			ReadOnlyColumns = readOnly.ToArray();
+			Restriction = new EwsRestrictionBuilder(statement, Columns, Query.GetStatementType(), false);
+			Restriction.enhancedSql = AL.ParseBool(Connection.GetConnectionProperty("supportenhancedsql"), true);
 		}
 
 		/// <summary>The path of a table's items in an EWS response, such as "/Items/CalendarItem".</summary>
@@ -77,13 +77,13 @@ namespace ceo190K {
 
 		/// <summary>The ids of the items a FindItem with this restriction returns, joined by commas.</summary>
 		protected internal string FindItemIds(string table, string filter) {
-			OperationItem request = w.NewItem();
-			AL.CopyAttributes(r, request, true);
+			OperationItem request = Context.NewItem();
+			AL.CopyAttributes(Input, request, true);
 			request.ReplaceAttribute("foldername", table.ToLower());
 			request.ReplaceAttribute("select", "itemid");
 			request.ReplaceAttribute("filter", filter ?? "");
 			List<string> ids = new List<string>();
-			foreach (OperationItem item in w.RunAndCollect(new FindItemOperation(), request)) {
+			foreach (OperationItem item in Context.RunAndCollect(new FindItemOperation(), request)) {
 				foreach (string name in item.Names()) {
 					if (name.EndsWith(":itemid@id", StringComparison.OrdinalIgnoreCase) && !AL.IsNullOrEmpty(item.GetAttribute(name))) {
 						ids.Add(item.GetAttribute(name));
@@ -95,8 +95,8 @@ namespace ceo190K {
 
 		/// <summary>The change key of one item, read with GetItem.</summary>
 		protected internal string GetItemChangeKey(string table, string itemId) {
-			OperationItem request = w.NewItem();
-			AL.CopyAttributes(r, request, true);
+			OperationItem request = Context.NewItem();
+			AL.CopyAttributes(Input, request, true);
 			request.ReplaceAttribute("foldername", table.ToLower());
 			request.ReplaceAttribute("itemid", itemId);
 			request.ReplaceAttribute("select", "ChangeKey");
@@ -104,7 +104,7 @@ namespace ceo190K {
 			request.SetAttribute("fieldotherxpath#", ItemsPath(table) + "/ItemId@ChangeKey");
 			request.SetAttribute("fielduri#", "item:ItemId");
 			request.SetAttribute("fieldindex#", "");
-			foreach (OperationItem item in w.RunAndCollect(new GetItemOperation(), request)) {
+			foreach (OperationItem item in Context.RunAndCollect(new GetItemOperation(), request)) {
 				if (!AL.IsNullOrEmpty(item.GetAttribute("ews:ChangeKey"))) {
 					return item.GetAttribute("ews:ChangeKey");
 				}
@@ -114,13 +114,13 @@ namespace ceo190K {
 
 		/// <summary>The change key of a folder, read with GetFolder.</summary>
 		protected internal string GetFolderChangeKey(string table, string folderId) {
-			OperationItem request = w.NewItem();
-			AL.CopyAttributes(r, request, true);
+			OperationItem request = Context.NewItem();
+			AL.CopyAttributes(Input, request, true);
 			request.ReplaceAttribute("foldername", table.ToLower());
 			request.ReplaceAttribute("folderid", folderId);
 			request.SetAttribute("fieldname#", "FolderChangeKey");
 			request.SetAttribute("fieldotherxpath#", "/Folders/Folder/FolderId@ChangeKey");
-			foreach (OperationItem item in w.RunAndCollect(new GetFolderOperation(), request)) {
+			foreach (OperationItem item in Context.RunAndCollect(new GetFolderOperation(), request)) {
 				if (!AL.IsNullOrEmpty(item.GetAttribute("ews:FolderChangeKey"))) {
 					return item.GetAttribute("ews:FolderChangeKey");
 				}

@@ -12,33 +12,33 @@ namespace ceo190K {
 		public void Run(OperationContext connection) {
 			context = connection;
 			Initialize(context, true);
-			r.SetAttribute("url", context.GetInput("server"));
-			r.SetAttribute("foldername", base.c.ToLower());
+			Input.SetAttribute("url", context.GetInput("server"));
+			Input.SetAttribute("foldername", base.Table.ToLower());
 
-			string inserts = U.p();
+			string inserts = Restriction.p();
 			if (AL.IsNullOrEmpty(inserts) || inserts.Equals("|")) {
 				throw new OperationException("ExchangeError", "You must specify column(s) to insert");
 			}
-			string[] names = U.V().ToArray(typeof(string));
-			string[] values = U.H().ToArray(typeof(string));
-			foreach (ColumnInfo column in djh.A()) {
+			string[] names = Restriction.V().ToArray(typeof(string));
+			string[] values = Restriction.H().ToArray(typeof(string));
+			foreach (ColumnInfo column in Columns.A()) {
 				int index = IndexOfName(names, column.GetColumnName());
 				if (index > -1) {
 					string xpath = column.GetExtraInfo("other:XPath");
-					xpath = AL.IsNullOrEmpty(xpath) ? ExchangeProcedureBase.ItemsPath(base.c) + "/" + names[index] : xpath;
-					r.SetAttribute("fieldotherxpath#", xpath);
-					r.SetAttribute("fieldotherindex#", AL.DefaultIfEmpty(column.GetExtraInfo("other:FieldIndex"), ""));
-					r.SetAttribute("fieldname#", names[index]);
-					r.SetAttribute("fieldvalue#", values[index]);
+					xpath = AL.IsNullOrEmpty(xpath) ? ExchangeProcedureBase.ItemsPath(base.Table) + "/" + names[index] : xpath;
+					Input.SetAttribute("fieldotherxpath#", xpath);
+					Input.SetAttribute("fieldotherindex#", AL.DefaultIfEmpty(column.GetExtraInfo("other:FieldIndex"), ""));
+					Input.SetAttribute("fieldname#", names[index]);
+					Input.SetAttribute("fieldvalue#", values[index]);
 				}
 			}
 			// A ParentFolderId among the values names the folder the item is created in.
-			string parentFolderId = U.G();
+			string parentFolderId = Restriction.G();
 			if (!AL.IsNullOrEmpty(parentFolderId)) {
-				r.SetAttribute("folderid", parentFolderId);
+				Input.SetAttribute("folderid", parentFolderId);
 			}
-			e.Clear();
-			context.Run(new CreateItemOperation(), r, this);
+			Responses.Clear();
+			context.Run(new CreateItemOperation(), Input, this);
 		}
 
 		public string Describe() {
@@ -69,21 +69,21 @@ namespace ceo190K {
 		public void Run(OperationContext connection) {
 			context = connection;
 			Initialize(context, true);
-			r.SetAttribute("url", context.GetInput("server"));
-			r.SetAttribute("foldername", base.c.ToLower());
+			Input.SetAttribute("url", context.GetInput("server"));
+			Input.SetAttribute("foldername", base.Table.ToLower());
 
 			string itemIds = context.GetInput("ItemId");
 			if (AL.IsNullOrEmpty(itemIds)) {
-				itemIds = FindItemIds(base.c, U.B(r));
+				itemIds = FindItemIds(base.Table, Restriction.B(Input));
 			}
 			if (AL.IsNullOrEmpty(itemIds)) {
 				return;
 			}
-			string changeKey = U.j();
+			string changeKey = Restriction.j();
 			foreach (string itemId in AL.Split(itemIds, true, ',')) {
-				r.ReplaceAttribute("itemid", itemId);
-				r.ReplaceAttribute("itemchangekey", AL.IsNullOrEmpty(changeKey) ? this.GetItemChangeKey(base.c, itemId) : changeKey);
-				context.Run(new DeleteItemOperation(), r, this);
+				Input.ReplaceAttribute("itemid", itemId);
+				Input.ReplaceAttribute("itemchangekey", AL.IsNullOrEmpty(changeKey) ? this.GetItemChangeKey(base.Table, itemId) : changeKey);
+				context.Run(new DeleteItemOperation(), Input, this);
 			}
 		}
 

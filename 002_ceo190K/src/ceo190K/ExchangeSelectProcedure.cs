@@ -54,26 +54,26 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     
     //we need the body type
     string bodytype=null;
-    if(AL.EqualsIgnoreCase(y.GetConnectionProperty("BodyType"),"html")){bodytype="HTML";}
-    else if(AL.EqualsIgnoreCase(y.GetConnectionProperty("BodyType"),"text")){bodytype="Text";}
-    else if(AL.EqualsIgnoreCase(y.GetConnectionProperty("BodyType"),"best")){bodytype="Best";}
+    if(AL.EqualsIgnoreCase(Connection.GetConnectionProperty("BodyType"),"html")){bodytype="HTML";}
+    else if(AL.EqualsIgnoreCase(Connection.GetConnectionProperty("BodyType"),"text")){bodytype="Text";}
+    else if(AL.EqualsIgnoreCase(Connection.GetConnectionProperty("BodyType"),"best")){bodytype="Best";}
     
-    r.SetAttribute("bodytype",bodytype); 
+    Input.SetAttribute("bodytype",bodytype); 
         
-		string filter=base.U.B(r);
-    string sortorder=base.U.u();
-    string select=this.ExpandSelection(base.U.o(),base.c);
+		string filter=base.Restriction.B(Input);
+    string sortorder=base.Restriction.u();
+    string select=this.ExpandSelection(base.Restriction.o(),base.Table);
     string itemid="";
     string folderid="";
-    limit=((SqlSelectStatement)base.O.GetStatement()).GetLimit();
+    limit=((SqlSelectStatement)base.Query.GetStatement()).GetLimit();
     string operation="";
     string parentfolderid="";
     
     //cache the content setting
-    includeContent=AL.ParseBool(y.GetConnectionProperty("IncludeContent"),false) && !StringHelpers.EqualsIgnoreCase(base.c,"Folders") && !StringHelpers.EqualsIgnoreCase(base.c,"Calendar_OptionalAttendees") && !StringHelpers.EqualsIgnoreCase(base.c,"Calendar_RequiredAttendees");
+    includeContent=AL.ParseBool(Connection.GetConnectionProperty("IncludeContent"),false) && !StringHelpers.EqualsIgnoreCase(base.Table,"Folders") && !StringHelpers.EqualsIgnoreCase(base.Table,"Calendar_OptionalAttendees") && !StringHelpers.EqualsIgnoreCase(base.Table,"Calendar_RequiredAttendees");
     
     //people seem to think that you cannot retrieve a folder or contact if you use get object - so we have to work this out.
-    useCalendarView=AL.ParseBool(r.GetAttribute("UseCalendarView"),false);
+    useCalendarView=AL.ParseBool(Input.GetAttribute("UseCalendarView"),false);
 
     // The calendar view fixes its own range, so any WHERE-derived filter is dropped here.
     if(useCalendarView){
@@ -110,17 +110,17 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     // Find-folder keeps parentfoldername so that all folders are searched. Every other operation
     // clears it.
     if(!operation.Equals(findFolderOperation)){//no need for this if we are doing a find folders, get them all
-      r.SetAttribute("parentfoldername","");//we cannot do a multiple select and specify the parentfoldername, meaning that the default (inbox) folder may be returned
+      Input.SetAttribute("parentfoldername","");//we cannot do a multiple select and specify the parentfoldername, meaning that the default (inbox) folder may be returned
     }
     
     //if the operation is still empty, doing a getItem is pointless as you do not communicate the folder
     if(operation.Length==0){
-      operation=AL.EqualsIgnoreCase(base.c,"Folders")?findFolderOperation:findItemOperation;
+      operation=AL.EqualsIgnoreCase(base.Table,"Folders")?findFolderOperation:findItemOperation;
     }
 
     //cache the parent folder id to ensure that folders match filters
-    parentfolderid=base.U.G();
-    r.SetAttribute("parentfolderid", parentfolderid);
+    parentfolderid=base.Restriction.G();
+    Input.SetAttribute("parentfolderid", parentfolderid);
 		
     //limits
 		int nextpage=0;
@@ -128,11 +128,11 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 		bool NextPageAlreadySpecified=false;
     
 		OperationItem referenceschema=context.NewItem();
-		referenceschema.SetAttribute("query:table", base.c); 
-		referenceschema.SetAttribute("connectionobject",y.GetConnectionProperty("connectionobject"));
+		referenceschema.SetAttribute("query:table", base.Table); 
+		referenceschema.SetAttribute("connectionobject",Connection.GetConnectionProperty("connectionobject"));
 		
     //build the cell names and values that are required
-    foreach(ColumnInfo column in djh.A()){
+    foreach(ColumnInfo column in Columns.A()){
       string val_column=column.GetColumnName();
       string val_xpath=AL.DefaultIfEmpty(column.GetExtraInfo("other:xPath"),"");
       string val_uri=AL.DefaultIfEmpty(column.GetExtraInfo("other:fielduri"),"");
@@ -141,7 +141,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
       string val_folders=AL.DefaultIfEmpty(column.GetExtraInfo("other:fieldfolders"),"");
       
       // A column with no xPath defaults to "<table element>/<column name>".
-      val_xpath=AL.IsNullOrEmpty(val_xpath)?ExchangeProcedureBase.ItemsPath(base.c)+"/"+val_column:val_xpath;
+      val_xpath=AL.IsNullOrEmpty(val_xpath)?ExchangeProcedureBase.ItemsPath(base.Table)+"/"+val_column:val_xpath;
       
       //build the partial response depending upon the xpath
 			if(!select.Equals("*")&&ExchangeProcedureBase.IndexOfName(AL.Split(select.ToLower(),true,','),val_column.ToLower())<=-1){
@@ -172,13 +172,13 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 			  string[] rec_types=AL.Split(recurrenceTypes,",");//we do this seperately because the rec type is determined from a set of column names, and can grow and shrink
 			  foreach(string recType in rec_types){
 		      if(AL.EqualsIgnoreCase(val_column,"Recurrence_Interval")){
-            r.SetAttribute("fieldname#",recType+"_"+val_column);
+            Input.SetAttribute("fieldname#",recType+"_"+val_column);
 					}else{
-            r.SetAttribute("fieldname#",val_column);
+            Input.SetAttribute("fieldname#",val_column);
 					}
-            r.SetAttribute("fieldotherxpath#",val_xpath.Replace("{rec_type}",recType));
-            r.SetAttribute("fielduri#",val_uri);
-            r.SetAttribute("fieldindex#",val_index);
+            Input.SetAttribute("fieldotherxpath#",val_xpath.Replace("{rec_type}",recType));
+            Input.SetAttribute("fielduri#",val_uri);
+            Input.SetAttribute("fieldindex#",val_index);
             // The xpath index key keeps the literal {rec_type} placeholder, so all the type copies
             // collapse into a single index entry.
             xpathIndex.Put(val_xpath.Replace("{key}","/"+val_index).ToLower(),val_column.ToLower());
@@ -188,40 +188,40 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 			  string[] rec_durs=AL.Split(recurrenceDurations,",");//we do this seperately because the rec type is determined from a set of column names, and can grow and shrink
 			  foreach(string recDur in rec_durs){
 		      if(AL.EqualsIgnoreCase(val_column,"Recurrence_StartDate")){
-            r.SetAttribute("fieldname#",recDur+"_"+val_column);
+            Input.SetAttribute("fieldname#",recDur+"_"+val_column);
 					}else{
-            r.SetAttribute("fieldname#",val_column);
+            Input.SetAttribute("fieldname#",val_column);
 					}
-            r.SetAttribute("fieldotherxpath#",val_xpath.Replace("{rec_dur}",recDur));
-            r.SetAttribute("fielduri#",val_uri);
-            r.SetAttribute("fieldindex#",val_index);
+            Input.SetAttribute("fieldotherxpath#",val_xpath.Replace("{rec_dur}",recDur));
+            Input.SetAttribute("fielduri#",val_uri);
+            Input.SetAttribute("fieldindex#",val_index);
             xpathIndex.Put(val_xpath.Replace("{key}","/"+val_index).ToLower(),val_column.ToLower());
 			  }
 			
 			}else{
-        r.SetAttribute("fieldname#",val_column);
-        r.SetAttribute("fieldotherxpath#",val_xpath);
-        r.SetAttribute("fielduri#",val_uri);
-        r.SetAttribute("fieldindex#",val_index);
+        Input.SetAttribute("fieldname#",val_column);
+        Input.SetAttribute("fieldotherxpath#",val_xpath);
+        Input.SetAttribute("fielduri#",val_uri);
+        Input.SetAttribute("fieldindex#",val_index);
         xpathIndex.Put(val_xpath.Replace("{key}","/"+val_index).ToLower(),val_column.ToLower());
 			}
 			}
     }
     
     if(!AL.IsNullOrEmpty(filter)){
-      r.SetAttribute("filter",filter);
+      Input.SetAttribute("filter",filter);
     }
     if(!AL.IsNullOrEmpty(sortorder)){
-      r.SetAttribute("sortorder",sortorder);
+      Input.SetAttribute("sortorder",sortorder);
     }
     if(limit>0){
-      r.SetAttribute("limit",limit+"");
+      Input.SetAttribute("limit",limit+"");
     }
     if(!AL.IsNullOrEmpty(select)){
-      r.SetAttribute("select",select);
+      Input.SetAttribute("select",select);
     }
-    r.SetAttribute("url",context.GetInput("server"));
-    r.SetAttribute("foldername", base.c.ToLower());
+    Input.SetAttribute("url",context.GetInput("server"));
+    Input.SetAttribute("foldername", base.Table.ToLower());
     
     
     //if a item id is already specified (i.e. select * FROM Appointments WHERE ItemID = 'xxx' execute only that operation and return the result
@@ -231,7 +231,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
       includeContent=false;
     }
     if(operation.Equals(getItemOperation) && !includeContent){
-      itemid=AL.IsNullOrEmpty(context.GetInput("ItemId"))?this.FindItemIds(base.c,filter):context.GetInput("ItemId");
+      itemid=AL.IsNullOrEmpty(context.GetInput("ItemId"))?this.FindItemIds(base.Table,filter):context.GetInput("ItemId");
       if(AL.IsNullOrEmpty(itemid)){//the find gave no item: a GetItem takes at least one id, so there is nothing to read
         return;
       }
@@ -251,15 +251,15 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
       
       rowIndex=AL.ParseInt(next[1], -1);
       NextPageAlreadySpecified=AL.ParseBool(next[2],operation.Equals(getItemOperation));
-      r.SetAttribute("nextpage", rowIndex+"");
+      Input.SetAttribute("nextpage", rowIndex+"");
       
       if(includeContent && next.Length>3){//we only have this information where we lie on the services to do it so a findfolders op
         this.page=AL.ToInt(next[3]);
         // In content mode the offset sent is derived from the page number: page 2 gives 250.
-        r.SetAttribute("nextpage", (maxPageSize*(this.page-1))+"");
+        Input.SetAttribute("nextpage", (maxPageSize*(this.page-1))+"");
       }else{
        //this is set by the caller, and is really used by the execute loop to exit the loop - however this needs to be persisted to the next request - even though this value should be what we are going to retrieve anyway 
-        r.SetAttribute("nextpage", rowIndex+"");
+        Input.SetAttribute("nextpage", rowIndex+"");
       }
     }
     
@@ -272,9 +272,9 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
         }else{
           pageSize=maxPageSize;
       }
-      r.SetAttribute("pagesize",pageSize+"");
-    }else if(!AL.IsNullOrEmpty(y.GetConnectionProperty("pagesize"))){
-      pageSize=AL.ToInt(y.GetConnectionProperty("pagesize"));
+      Input.SetAttribute("pagesize",pageSize+"");
+    }else if(!AL.IsNullOrEmpty(Connection.GetConnectionProperty("pagesize"))){
+      pageSize=AL.ToInt(Connection.GetConnectionProperty("pagesize"));
       // With limit 100, pagesize 40 and rowIndex 80, pageSize becomes 20, so the request stops
       // exactly at the limit.
       if(limit>0 && (pageSize+rowIndex)>limit){
@@ -282,12 +282,12 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
       }else if(nextpage>0 && (rowIndex+pageSize)>nextpage){
         pageSize=(nextpage-rowIndex);
       }
-      r.SetAttribute("pagesize",pageSize+"");
+      Input.SetAttribute("pagesize",pageSize+"");
     }
 		
     // Nothing is requested when the previous pass finished, the limit is reached, or the computed
     // page size is zero.
-    if(NextPageAlreadySpecified || (limit>0 && rowIndex>=limit) || (pageSize==0 && (includeContent || !AL.IsNullOrEmpty(y.GetConnectionProperty("pagesize"))))){
+    if(NextPageAlreadySpecified || (limit>0 && rowIndex>=limit) || (pageSize==0 && (includeContent || !AL.IsNullOrEmpty(Connection.GetConnectionProperty("pagesize"))))){
       return;
     }
     
@@ -303,22 +303,22 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 		}
 		
     // Old rows are cleared here, because Receive appends every response to e during the call below.
-    e.Clear();
+    Responses.Clear();
 		bool calendarview_support=false;
     //a specific item is specified - do the operation directly here
     if(operation.Equals(getItemOperation)){
-			r.SetAttribute("ItemId",itemid);
-      context.Run(new GetItemOperation(),r,this);
+			Input.SetAttribute("ItemId",itemid);
+      context.Run(new GetItemOperation(),Input,this);
 		}else if(operation.Equals(findItemOperation)){
 
-			context.Run(new FindItemOperation(),r,this);
+			context.Run(new FindItemOperation(),Input,this);
 			calendarview_support=true;
 		
 		}else if(operation.Equals(getFolderOperation)){
-         context.Run(new GetFolderOperation(),r,this);
+         context.Run(new GetFolderOperation(),Input,this);
 		
     }else if(operation.Equals(findFolderOperation)){
-         context.Run(new FindFolderOperation(),r,this);
+         context.Run(new FindFolderOperation(),Input,this);
 		
 		
 		//unknown operation mapping for the assigned value
@@ -385,8 +385,8 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     string pagingOffset="";
     string totalInView="";
     string includesLast="";
-    for(int index=0;index<e.Size() && !done;index++){
-      ItemView response=(ItemView)e.Get(index);
+    for(int index=0;index<Responses.Size() && !done;index++){
+      ItemView response=(ItemView)Responses.Get(index);
       // A response that carries TotalItemsInView is paging metadata, not a row.
       if(!AL.IsNullOrEmpty(response.GetAttribute("TotalItemsInView"))){
       
@@ -428,7 +428,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
           context.SetOutput("rows@next",totalItemsInView+"|"+rowIndex+"|"+includesLastItemInRange+"|"+(page+1));//ensure the operation is present, and the next item is to search another folder
         }
 
-        if(AL.EqualsIgnoreCase(base.c,"Calendar_ModifiedOccurrences")){
+        if(AL.EqualsIgnoreCase(base.Table,"Calendar_ModifiedOccurrences")){
           context.SetOutput("itemid",context.GetInput("ItemId"));//ensure the itemId is persisted
         }
         context.Publish();//publish current result
@@ -448,8 +448,8 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 	    string pagingOffset="";
 	    string totalInView="";
 	    string includesLast="";
-		for(int index=0;index<e.Size() && !done;index++){
-	      ItemView response=((ItemView)e.Get(index));
+		for(int index=0;index<Responses.Size() && !done;index++){
+	      ItemView response=((ItemView)Responses.Get(index));
 	      if(!AL.IsNullOrEmpty(response.GetAttribute("TotalItemsInView"))){
 	      
 	        pagingOffset=response.GetAttribute("IndexedPagingOffset");
@@ -575,7 +575,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
   /// </summary>
   private string FindItemIds(){
     OperationItem request=context.NewItem();
-    AL.CopyAttributes(r, request,false);//we must specify a selection list
+    AL.CopyAttributes(Input, request,false);//we must specify a selection list
     request.SetAttribute("select", "itemid");
 		OperationItem[] results=context.RunAndCollect(new FindItemOperation(),request);
     
@@ -634,7 +634,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
     ItemView response=((PublishedItem)result).View();//we need to serialise to a reponses object
     // A Folders query with no ews elements is not added as a row. Every other response is always
     // kept.
-    if(!base.c.ToLower().Equals("folders")||response.Values("ews:*").Size()>0){//ensure we preserve folder values if we have have got a result - that way we can see that nothing is in them!
+    if(!base.Table.ToLower().Equals("folders")||response.Values("ews:*").Size()>0){//ensure we preserve folder values if we have have got a result - that way we can see that nothing is in them!
     //search the responses for collections that we wish to simplify for the actual complex datatype collection
     //for recurrence style items, the recurrence object ends up looking like this
     //we have to find the complex structures that become arrays (they do when when there is more than one)
@@ -702,7 +702,7 @@ internal class ExchangeSelectProcedure:ExchangeProcedureBase, IOperation,IItemSi
 		}
 		
     //add the processed row
-    e.Add(response);
+    Responses.Add(response);
     }
   }
   

@@ -7,7 +7,7 @@ namespace ceo190K{
 /// </summary>
 internal class ExchangeTestConnectionProcedure:ExchangeProcedureBase, IOperation,IItemSink{
   public void Run(OperationContext connection){
-    w=connection;
+    Context=connection;
     Initialize(connection,false);
     
     // The schema is read from a single inbox item fetched with select *, which serves as a sample
@@ -15,13 +15,13 @@ internal class ExchangeTestConnectionProcedure:ExchangeProcedureBase, IOperation
     string folder = "inbox";//we use the schema 'view' query to build the cache
   	int limit=1;
     string select="*";//get everything from the respose
-  	r.SetAttribute("url", connection.GetInput("server"));
-  	r.SetAttribute("limit", limit+"");
-    r.SetAttribute("foldername",folder); 
-    r.SetAttribute("select",select); 
+  	Input.SetAttribute("url", connection.GetInput("server"));
+  	Input.SetAttribute("limit", limit+"");
+    Input.SetAttribute("foldername",folder); 
+    Input.SetAttribute("select",select); 
     
-    e.Clear();
-    connection.Run(new FindItemOperation(),r,this);
+    Responses.Clear();
+    connection.Run(new FindItemOperation(),Input,this);
   }
   
   public string Describe(){

@@ -12,52 +12,52 @@ internal class ExchangeUpdateProcedure:ExchangeProcedureBase, IOperation,IItemSi
     context=connection;
     Initialize(context,true);
 		OperationItem referenceSchema=context.NewItem();
-		referenceSchema.SetAttribute("query:table", base.c); 
-		referenceSchema.SetAttribute("connectionobject",y.GetConnectionProperty("connectionobject"));
+		referenceSchema.SetAttribute("query:table", base.Table); 
+		referenceSchema.SetAttribute("connectionobject",Connection.GetConnectionProperty("connectionobject"));
 		
-    r.SetAttribute("url",context.GetInput("server"));
-    r.SetAttribute("foldername", base.c.ToLower());
-    r.SetAttribute("itemid",context.GetInput("ItemId"));
+    Input.SetAttribute("url",context.GetInput("server"));
+    Input.SetAttribute("foldername", base.Table.ToLower());
+    Input.SetAttribute("itemid",context.GetInput("ItemId"));
     
-    string changeKey=U.j();//chanageKey
+    string changeKey=Restriction.j();//chanageKey
     if(AL.IsNullOrEmpty(changeKey)){
       // If no change key is supplied, one is looked up by ItemId, because the update request needs
       // it.
-      changeKey=this.GetItemChangeKey(base.c,context.GetInput("ItemId"));
+      changeKey=this.GetItemChangeKey(base.Table,context.GetInput("ItemId"));
     }
-    r.SetAttribute("itemchangekey",changeKey);
+    Input.SetAttribute("itemchangekey",changeKey);
     
-    string updates=U.m();
+    string updates=Restriction.m();
     if(AL.IsNullOrEmpty(updates)){
       throw new OperationException("ExchangeError","You must specify column(s) to update");
     }
     
-    string[] names=U.V().ToArray(typeof(string));
-		string[] values=U.H().ToArray(typeof(string));
+    string[] names=Restriction.V().ToArray(typeof(string));
+		string[] values=Restriction.H().ToArray(typeof(string));
     
-    foreach(ColumnInfo column in djh.A()){//enumerate all column definitions
+    foreach(ColumnInfo column in Columns.A()){//enumerate all column definitions
       string columnName=column.GetColumnName();//the column name
       int index=IndexOfName(names,columnName);//the index of the column to be returned
       // Read-only columns listed in P are never sent, so an update does not overwrite
       // server-managed fields.
-      if(index>-1&&IndexOfName(P,columnName)==-1){//search for the column ONLY ONCE - as schema code is universal except for updates, where we need to ignore clobbering out readonly fields
+      if(index>-1&&IndexOfName(ReadOnlyColumns,columnName)==-1){//search for the column ONLY ONCE - as schema code is universal except for updates, where we need to ignore clobbering out readonly fields
 	      string xpath=column.GetExtraInfo("other:XPath");
 	      if(!AL.IsNullOrEmpty(xpath)&&xpath.IndexOf('#')>-1){
 	 	      // The '#' markers are removed from the xpath, since an update writes one value and
 	 	      // not an indexed series.
 	 	      xpath=xpath.Replace("#","");
 	      }
-	      xpath=AL.IsNullOrEmpty(xpath)?ExchangeProcedureBase.ItemsPath(base.c)+"/"+names[index]:xpath;
-		    r.SetAttribute("fieldotherxpath#",xpath);
-		    r.SetAttribute("fieldotherindex#",AL.DefaultIfEmpty(column.GetExtraInfo("other:FieldIndex"),""));
-		    r.SetAttribute("fieldotheruri#",column.GetExtraInfo("other:FieldURI"));
-        r.SetAttribute("fieldname#",names[index]);
-        r.SetAttribute("fieldvalue#",values[index]);
+	      xpath=AL.IsNullOrEmpty(xpath)?ExchangeProcedureBase.ItemsPath(base.Table)+"/"+names[index]:xpath;
+		    Input.SetAttribute("fieldotherxpath#",xpath);
+		    Input.SetAttribute("fieldotherindex#",AL.DefaultIfEmpty(column.GetExtraInfo("other:FieldIndex"),""));
+		    Input.SetAttribute("fieldotheruri#",column.GetExtraInfo("other:FieldURI"));
+        Input.SetAttribute("fieldname#",names[index]);
+        Input.SetAttribute("fieldvalue#",values[index]);
       }
     }
     
-    e.Clear();
-    context.Run(new UpdateItemOperation(),r,this);
+    Responses.Clear();
+    context.Run(new UpdateItemOperation(),Input,this);
   }
   
   public string Describe(){

@@ -70,13 +70,13 @@ namespace ceo190K
 
 			ConfigureOperation(sOperation);
 
-			r.SetAttribute("url", _oRequest.GetInput("server"));
+			Input.SetAttribute("url", _oRequest.GetInput("server"));
 
 			// Rows from an earlier call are cleared so one handler instance does not return stale
 			// results.
-			e.Clear();
+			Responses.Clear();
 
-			req.Run(GetOperation(sOperation), r, this);
+			req.Run(GetOperation(sOperation), Input, this);
 		}
 
 		// Configures all inputs for the Exchange request.
@@ -88,14 +88,14 @@ namespace ceo190K
 			if (sOperation.Equals("ewsCreateFolder"))
 			{
 				OperationItem oHelper = _oRequest.NewItem();
-				oHelper.SetAttribute("query:table", base.c);
-				oHelper.SetAttribute("connectionobject", y.GetConnectionProperty("connectionobject"));
-				ColumnInfo[] colInfo = djh.A();
+				oHelper.SetAttribute("query:table", base.Table);
+				oHelper.SetAttribute("connectionobject", Connection.GetConnectionProperty("connectionobject"));
+				ColumnInfo[] colInfo = Columns.A();
 
-				r.SetAttribute("url", _oRequest.GetInput("server"));
-				r.SetAttribute("foldername", base.c);
+				Input.SetAttribute("url", _oRequest.GetInput("server"));
+				Input.SetAttribute("foldername", base.Table);
 
-				string sUpdates = U.p();
+				string sUpdates = Restriction.p();
 				if (AL.IsNullOrEmpty(sUpdates))
 				{
 					throw new OperationException("ExchangeError", "You must specify column(s) to update");
@@ -116,38 +116,38 @@ namespace ceo190K
 					{
 						string fieldotherxpath = c.GetExtraInfo("other:XPath");
 						// If there's no specific xpath, use the default one built from the table and the field name
-						fieldotherxpath = AL.IsNullOrEmpty(fieldotherxpath) ? ExchangeProcedureBase.ItemsPath(base.c) + @"/" + sNamesArray[fieldindex] : fieldotherxpath;
+						fieldotherxpath = AL.IsNullOrEmpty(fieldotherxpath) ? ExchangeProcedureBase.ItemsPath(base.Table) + @"/" + sNamesArray[fieldindex] : fieldotherxpath;
 						// The trailing '#' keys are appended once per matching column, building
 						// parallel lists that the request walks in step.
-						r.SetAttribute("fieldotherxpath#", fieldotherxpath);
-						r.SetAttribute("fieldotherindex#", AL.DefaultIfEmpty(c.GetExtraInfo("other:FieldIndex"), ""));
-						r.SetAttribute("fieldname#", sNamesArray[fieldindex]);
-						r.SetAttribute("fieldvalue#", sValuesArray[fieldindex]);
+						Input.SetAttribute("fieldotherxpath#", fieldotherxpath);
+						Input.SetAttribute("fieldotherindex#", AL.DefaultIfEmpty(c.GetExtraInfo("other:FieldIndex"), ""));
+						Input.SetAttribute("fieldname#", sNamesArray[fieldindex]);
+						Input.SetAttribute("fieldvalue#", sValuesArray[fieldindex]);
 					}
 				}
 			}
 			else if (sOperation.Equals("ewsUpdateFolder"))
 			{
 				OperationItem oHelper = _oRequest.NewItem();
-				oHelper.SetAttribute("query:table", base.c);
-				oHelper.SetAttribute("connectionobject", y.GetConnectionProperty("connectionobject"));
-				ColumnInfo[] colInfo = djh.A();
+				oHelper.SetAttribute("query:table", base.Table);
+				oHelper.SetAttribute("connectionobject", Connection.GetConnectionProperty("connectionobject"));
+				ColumnInfo[] colInfo = Columns.A();
 
 				// The required values for updating an Exchange folder
-				r.SetAttribute("url", _oRequest.GetInput("server"));
-				r.SetAttribute("foldername", base.c.ToLower());
+				Input.SetAttribute("url", _oRequest.GetInput("server"));
+				Input.SetAttribute("foldername", base.Table.ToLower());
 				string folderId = _oRequest.GetInput("FolderId");
-				r.SetAttribute("folderid", folderId);
+				Input.SetAttribute("folderid", folderId);
 				// A change key given in the statement wins; otherwise the current one is looked up
 				// so the update can still be sent.
-				string folderchangekey = U.Go();
+				string folderchangekey = Restriction.Go();
 				if (AL.IsNullOrEmpty(folderchangekey))
 				{
-					folderchangekey = GetFolderChangeKey(base.c, folderId);
+					folderchangekey = GetFolderChangeKey(base.Table, folderId);
 				}
-				r.SetAttribute("folderchangekey", folderchangekey);
+				Input.SetAttribute("folderchangekey", folderchangekey);
 
-				string sUpdates = U.m();
+				string sUpdates = Restriction.m();
 				if (AL.IsNullOrEmpty(sUpdates))
 				{
 					throw new OperationException("ExchangeError", "You must specify column(s) to update");
@@ -164,39 +164,39 @@ namespace ceo190K
 					{
 						string fieldotherxpath = c.GetExtraInfo("other:XPath");
 						// If there's no specific xpath, use the default one built from the table and the field name
-						fieldotherxpath = AL.IsNullOrEmpty(fieldotherxpath) ? ExchangeProcedureBase.ItemsPath(base.c) + @"/" + sNamesArray[fieldindex] : fieldotherxpath;
-						r.SetAttribute("fieldotherxpath#", fieldotherxpath);
-						r.SetAttribute("fieldotherindex#", AL.DefaultIfEmpty(c.GetExtraInfo("other:FieldIndex"), ""));
-						r.SetAttribute("fieldotheruri#", c.GetExtraInfo("other:FieldURI"));
-						r.SetAttribute("fieldname#", sNamesArray[fieldindex]);
-						r.SetAttribute("fieldvalue#", sValuesArray[fieldindex]);
+						fieldotherxpath = AL.IsNullOrEmpty(fieldotherxpath) ? ExchangeProcedureBase.ItemsPath(base.Table) + @"/" + sNamesArray[fieldindex] : fieldotherxpath;
+						Input.SetAttribute("fieldotherxpath#", fieldotherxpath);
+						Input.SetAttribute("fieldotherindex#", AL.DefaultIfEmpty(c.GetExtraInfo("other:FieldIndex"), ""));
+						Input.SetAttribute("fieldotheruri#", c.GetExtraInfo("other:FieldURI"));
+						Input.SetAttribute("fieldname#", sNamesArray[fieldindex]);
+						Input.SetAttribute("fieldvalue#", sValuesArray[fieldindex]);
 					}
 				}
 			}
 			else if (sOperation.Equals("ewsDeleteFolder"))
 			{
 				// The required values for deleting a folder
-				r.SetAttribute("url", _oRequest.GetInput("server"));
-				r.SetAttribute("foldername", base.c.ToLower());
-				r.SetAttribute("parentfoldername", U.G());
-				r.SetAttribute("folderid", _oRequest.GetInput("FolderId"));
-				string folderchangekey = U.Go();
+				Input.SetAttribute("url", _oRequest.GetInput("server"));
+				Input.SetAttribute("foldername", base.Table.ToLower());
+				Input.SetAttribute("parentfoldername", Restriction.G());
+				Input.SetAttribute("folderid", _oRequest.GetInput("FolderId"));
+				string folderchangekey = Restriction.Go();
 				if (AL.IsNullOrEmpty(folderchangekey))
 				{
-					folderchangekey = GetFolderChangeKey(base.c, _oRequest.GetInput("FolderId"));
+					folderchangekey = GetFolderChangeKey(base.Table, _oRequest.GetInput("FolderId"));
 				}
-				r.SetAttribute("folderchangekey", folderchangekey);
+				Input.SetAttribute("folderchangekey", folderchangekey);
 			}
 			else if (sOperation.Equals("ewsGetUserOofSettings"))
 			{
-				r.SetAttribute("OofUser", _oRequest.GetInput("User"));
-				r.SetAttribute("ImpersonationUser", _oRequest.GetInput("ImpersonationUser"));
+				Input.SetAttribute("OofUser", _oRequest.GetInput("User"));
+				Input.SetAttribute("ImpersonationUser", _oRequest.GetInput("ImpersonationUser"));
 			}
 			else if (sOperation.Equals("ewsGetAttachment"))
 			{
-				r.SetAttribute("AttachmentIds", _oRequest.GetInput("AttachmentIds"));
-				r.SetAttribute("IncludeMimeContent", _oRequest.GetInput("IncludeMimeContent"));
-				r.SetAttribute("BodyType", _oRequest.GetInput("BodyType"));
+				Input.SetAttribute("AttachmentIds", _oRequest.GetInput("AttachmentIds"));
+				Input.SetAttribute("IncludeMimeContent", _oRequest.GetInput("IncludeMimeContent"));
+				Input.SetAttribute("BodyType", _oRequest.GetInput("BodyType"));
 			}
             
 		}
@@ -256,19 +256,19 @@ namespace ceo190K
 			_oRequest = req;
 			Initialize(_oRequest, true);
 
-			if (AL.IsNullOrEmpty(r.GetAttribute("emailaddress")))
+			if (AL.IsNullOrEmpty(Input.GetAttribute("emailaddress")))
 			{
 				throw new OperationException("401", "The email address must be specified.");
 			}
 
-			if (AL.IsNullOrEmpty(r.GetAttribute("itemid")))
+			if (AL.IsNullOrEmpty(Input.GetAttribute("itemid")))
 			{
 				throw new OperationException("401", "ItemId must be specified.");
 			}
 
-			if (AL.IsNullOrEmpty(r.GetAttribute("sendmeetinginvitations")) == false)
+			if (AL.IsNullOrEmpty(Input.GetAttribute("sendmeetinginvitations")) == false)
 			{
-				string param = r.GetAttribute("sendmeetinginvitations").ToLower();
+				string param = Input.GetAttribute("sendmeetinginvitations").ToLower();
 				if (!(param.Equals("sendtonone") || param.Equals("sendonlytoall") || param.Equals("sendtoallandsavecopy") || param.Equals("sendonlytochanged")))
 				{
 					throw new OperationException("ExchangeError", "SendMeetingInvitations must be one of 'SendToNone', 'SendOnlyToAll', 'SendToAllAndSaveCopy', 'SendOnlyToChanged'.");
@@ -276,26 +276,26 @@ namespace ceo190K
 			}
 			
 			OperationItem oHelper = _oRequest.NewItem();
-            oHelper.SetAttribute("query:table", base.c);
-            oHelper.SetAttribute("connectionobject", y.GetConnectionProperty("connectionobject"));
-			r.SetAttribute("url", _oRequest.GetInput("server"));
+            oHelper.SetAttribute("query:table", base.Table);
+            oHelper.SetAttribute("connectionobject", Connection.GetConnectionProperty("connectionobject"));
+			Input.SetAttribute("url", _oRequest.GetInput("server"));
 			// The attendee tables hold calendar items; GetItem and UpdateItem tell required from
 			// optional attendees by the table name.
-			r.SetAttribute("foldername", "calendar");
-			r.SetAttribute("tablename", base.c);
-			r.SetAttribute("itemid", _oRequest.GetInput("ItemId"));
-			r.SetAttribute("isAttendeesTable", "true");
+			Input.SetAttribute("foldername", "calendar");
+			Input.SetAttribute("tablename", base.Table);
+			Input.SetAttribute("itemid", _oRequest.GetInput("ItemId"));
+			Input.SetAttribute("isAttendeesTable", "true");
 
 			// The current attendee list is read first so that the write sends the full list,
 			// keeping attendees the statement does not touch.
 			_aAttendees = GetAttendees();
 
 			// Handle inserts differently
-			if (O.GetStatementType() == StatementType.INSERT)
+			if (Query.GetStatementType() == StatementType.INSERT)
 			{
 				// An insert appends without checking for an existing entry with the same address,
 				// so a repeated insert adds a duplicate.
-				_aAttendees.Add(new ctAttendee(r.GetAttribute("name"), r.GetAttribute("emailaddress")));
+				_aAttendees.Add(new ctAttendee(Input.GetAttribute("name"), Input.GetAttribute("emailaddress")));
 			}
 			else
 			{
@@ -303,7 +303,7 @@ namespace ceo190K
                 string newEmailAddress = "";
 
                 // If the statement sets the emailaddress column, use that value as the attendee's new email address
-                foreach (SqlColumn column in O.GetStatement().GetColumns())
+                foreach (SqlColumn column in Query.GetStatement().GetColumns())
                 {
                     if (StringHelpers.EqualsIgnoreCase(column.GetColumnName(), "emailaddress"))
                     {
@@ -313,11 +313,11 @@ namespace ceo190K
 				foreach (ctAttendee a in _aAttendees)
 				{
 					// If this attendee is already in the list 
-					if (StringHelpers.EqualsIgnoreCase(r.GetAttribute("emailaddress"), a.GetOriginalEmailAddress()))
+					if (StringHelpers.EqualsIgnoreCase(Input.GetAttribute("emailaddress"), a.GetOriginalEmailAddress()))
 					{
 						found = true;
 						// Update the name
-						a.SetName(r.GetAttribute("name"));
+						a.SetName(Input.GetAttribute("name"));
 						// Update the email address, if specified
                         if (!StringHelpers.EqualsIgnoreCase(newEmailAddress, ""))
                         {
@@ -335,16 +335,16 @@ namespace ceo190K
 
 			// The count and indexed name and address values let the request template repeat one
 			// attendee block per entry.
-			r.SetAttribute("totalattendees", Convert.ToString(_aAttendees.Size()));
+			Input.SetAttribute("totalattendees", Convert.ToString(_aAttendees.Size()));
 
 			// Set the args for each of the attendees which is then looped through in the request template
 			for (int i = 0; i < _aAttendees.Size(); i++)
 			{
-				r.ReplaceAttribute("name#" + (i + 1), _aAttendees.Get(i).GetName());
-				r.ReplaceAttribute("emailaddress#" + (i + 1), _aAttendees.Get(i).GetEmailAddress());
+				Input.ReplaceAttribute("name#" + (i + 1), _aAttendees.Get(i).GetName());
+				Input.ReplaceAttribute("emailaddress#" + (i + 1), _aAttendees.Get(i).GetEmailAddress());
 			}
 
-            _oRequest.Run(new UpdateItemOperation(), r, this);
+            _oRequest.Run(new UpdateItemOperation(), Input, this);
 		}
 
         public void Receive(OperationItem result)
@@ -358,13 +358,13 @@ namespace ceo190K
 		private SimpleList<ctAttendee> GetAttendees()
 		{
 			// Pick the attendee list that belongs to the table
-			string attendeeType = StringHelpers.EqualsIgnoreCase(base.c, "Calendar_RequiredAttendees") ? "RequiredAttendees" : "OptionalAttendees";
+			string attendeeType = StringHelpers.EqualsIgnoreCase(base.Table, "Calendar_RequiredAttendees") ? "RequiredAttendees" : "OptionalAttendees";
 			SimpleList<ctAttendee> l = new SimpleList<ctAttendee>();
             // Grab all current attendees... a little convoluted, but if we're updating something else and not the attendees, we need to know which were there before
             OperationItem oHelper = _oRequest.NewItem();
             GetItemOperation op = new GetItemOperation();
-			AL.CopyAttributes(oHelper, r, false);
-			OperationItem[] resInfoSet = _oRequest.RunAndCollect(op, r);
+			AL.CopyAttributes(oHelper, Input, false);
+			OperationItem[] resInfoSet = _oRequest.RunAndCollect(op, Input);
 			string response = resInfoSet[0].GetAttribute("response");
 			XmlItemReader p = new XmlItemReader(_oRequest);
 			// The same XPath marks both the rows and the source, so each Mailbox element becomes
