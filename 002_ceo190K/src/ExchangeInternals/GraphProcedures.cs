@@ -24,7 +24,7 @@ namespace ceo190K {
 	/// </summary>
 	internal class GraphSearchProcedure : ODataQueryHandler, IOperation {
 		public new void Run(OperationContext h) {
-			L(h);
+			Initialize(h);
 			GraphQueryTranslator translator = new GraphQueryTranslator();
 			translator.u(h);
 			SqlParser query = (SqlParser)h.GetObject("query");
@@ -32,8 +32,8 @@ namespace ceo190K {
 			ddq = translator;
 			v = ddr = translator.B();
 			dds = AL.DefaultIfEmpty(translator.W(), "entityhref");
-			w.SetAttribute("format", "JSON");
-			dde = "4.0";
+			Input.SetAttribute("format", "JSON");
+			OperationODataVersion = "4.0";
 			T(h);
 		}
 	}
@@ -48,7 +48,7 @@ namespace ceo190K {
 		protected internal string table;
 
 		public void Run(OperationContext h) {
-			L(h);
+			Initialize(h);
 			t = new GraphQueryTranslator();
 			t.u(h);
 			SqlParser query = (SqlParser)h.GetObject("query");
@@ -56,10 +56,10 @@ namespace ceo190K {
 			if (query.GetStatement().GetCriteria() != null) {
 				t.p(query.GetStatement().GetCriteria());
 			}
-			w.SetAttribute("format", "JSON");
-			w.SetAttribute("odataversion", "4.0");
+			Input.SetAttribute("format", "JSON");
+			Input.SetAttribute("odataversion", "4.0");
 			Properties(query);
-			ODataService service = new ODataService(new OperationContext(w, this));
+			ODataService service = new ODataService(new OperationContext(Input, this));
 			service.yf("4.0");
 			service.yG("JSON");
 			Send(service);
@@ -70,20 +70,20 @@ namespace ceo190K {
 		/// <summary>The set columns as propertyname#, propertyvalue#, propertytype# (a complex part as type|type).</summary>
 		private void Properties(SqlParser query) {
 			if (query.GetStatement().GetColumns() == null || query.GetStatementType() == StatementType.DELETE) return;
-			ColumnInfo[] columns = QueryHelpers.GetColumns(ddd, table);
+			ColumnInfo[] columns = QueryHelpers.GetColumns(Connection, table);
 			foreach (SqlColumn column in query.GetStatement().GetColumns()) {
 				foreach (ColumnInfo info in columns) {
 					if (!StringHelpers.EqualsIgnoreCase(info.GetColumnName(), column.GetColumnName()) || info.GetIsReadonly()) continue;
 					string name = AL.DefaultIfEmpty(info.GetExtraInfo("other:internalcolumnname"), info.GetColumnName());
-					w.AddIndexed("propertyname", name);
-					w.AddIndexed("propertyvalue", column.IsValueNull() ? "" : column.EvaluateValue().GetValueAsString(""));
-					w.AddIndexed("propertytype", AL.DefaultIfEmpty(info.GetExtraInfo("other:internaldatatype"), j(info.GetDataType())));
+					Input.AddIndexed("propertyname", name);
+					Input.AddIndexed("propertyvalue", column.IsValueNull() ? "" : column.EvaluateValue().GetValueAsString(""));
+					Input.AddIndexed("propertytype", AL.DefaultIfEmpty(info.GetExtraInfo("other:internaldatatype"), j(info.GetDataType())));
 				}
 			}
 		}
 
 		public void Receive(OperationItem row) {
-			OperationItem output = dcy.Output();
+			OperationItem output = Context.Output();
 			if (row.ne()) {
 				output.nv(true);
 				output.nk(row.nc());
@@ -93,7 +93,7 @@ namespace ceo190K {
 				output.ReplaceAttribute(name, row.GetAttribute(name));
 			}
 			output.ReplaceAttribute("@affectedrows", "1");
-			dcy.Publish();
+			Context.Publish();
 		}
 
 		public string Describe() {
@@ -109,25 +109,25 @@ namespace ceo190K {
 				entitySet = url.Substring(url.LastIndexOf('/') + 1);
 				url = url.Substring(0, url.LastIndexOf('/') + 1);
 			}
-			w.SetAttribute("url", url);
-			w.SetAttribute("entityset", entitySet);
+			Input.SetAttribute("url", url);
+			Input.SetAttribute("entityset", entitySet);
 			service.D("POST");
 		}
 	}
 
 	internal class GraphUpdateProcedure : GraphWriteProcedure {
 		protected override void Send(ODataService service) {
-			w.SetAttribute("id", t.B());
+			Input.SetAttribute("id", t.B());
 			service.Q("PATCH");
 		}
 	}
 
 	internal class GraphDeleteProcedure : GraphWriteProcedure {
 		protected override void Send(ODataService service) {
-			w.SetAttribute("id", t.B());
+			Input.SetAttribute("id", t.B());
 			service.W("DELETE");
-			dcy.SetOutput("@affectedrows", "1");
-			dcy.Publish();
+			Context.SetOutput("@affectedrows", "1");
+			Context.Publish();
 		}
 	}
 
@@ -152,7 +152,7 @@ namespace ceo190K {
 	/// <summary>LISTCOLUMNS: the columns of a Graph table or view, built from the service's $metadata for its entity type.</summary>
 	internal class GraphListColumnsProcedure : ODataMetadataBuilder, IOperation {
 		public new void Run(OperationContext context) {
-			L(context);
+			Initialize(context);
 			string table = context.GetInput("tablename");
 			TableInfo info = QueryHelpers.FindTable(context, table, true);
 			entityTypeName = AL.DefaultIfEmpty(info.GetExtraInfo("entity"), table);
@@ -210,29 +210,29 @@ namespace ceo190K {
 	/// <summary>DISMISSEVENTREMINDER: dismisses the reminder of an event.</summary>
 	internal class GraphDismissEventReminderProcedure : GraphJsonProcedure {
 		public override void gs() {
-			string eventId = w.GetAttribute("EventId");
+			string eventId = Input.GetAttribute("EventId");
 			if (AL.IsNullOrEmpty(eventId)) {
 				throw GraphResources.K("500", "Column {0} is required", "EventId");
 			}
-			g = w.GetAttribute("url") + O + "events/" + Uri.EscapeDataString(eventId) + "/dismissReminder";
+			g = Input.GetAttribute("url") + O + "events/" + Uri.EscapeDataString(eventId) + "/dismissReminder";
 		}
 	}
 
 	/// <summary>FORWARDMAIL: forwards a message to recipients (ToRecipients, ';' between them) with a comment.</summary>
 	internal class GraphForwardMailProcedure : GraphJsonProcedure {
 		public override void gs() {
-			string messageId = w.GetAttribute("MessageId");
+			string messageId = Input.GetAttribute("MessageId");
 			if (AL.IsNullOrEmpty(messageId)) {
 				throw GraphResources.K("500", "Column {0} is required", "MessageId");
 			}
 			List<object> recipients = new List<object>();
-			foreach (string address in AL.Split(w.GetAttribute("ToRecipients"), ";")) {
+			foreach (string address in AL.Split(Input.GetAttribute("ToRecipients"), ";")) {
 				if (!AL.IsNullOrEmpty(address.Trim())) {
 					recipients.Add(new Dictionary<string, object> { { "emailAddress", new Dictionary<string, object> { { "address", address.Trim() } } } });
 				}
 			}
-			Dictionary<string, object> body = new Dictionary<string, object> { { "comment", w.GetAttribute("Comment") }, { "toRecipients", recipients } };
-			g = w.GetAttribute("url") + O + "messages/" + Uri.EscapeDataString(messageId) + "/forward";
+			Dictionary<string, object> body = new Dictionary<string, object> { { "comment", Input.GetAttribute("Comment") }, { "toRecipients", recipients } };
+			g = Input.GetAttribute("url") + O + "messages/" + Uri.EscapeDataString(messageId) + "/forward";
 			M = new JavaScriptSerializer().Serialize(body);
 		}
 	}
@@ -240,13 +240,13 @@ namespace ceo190K {
 	/// <summary>ADDATTACHMENTS: adds a file (FileName with LocalFile or ContentBytes) to a message (MessageId) or an event (EventId).</summary>
 	internal class GraphAddAttachmentsProcedure : GraphJsonProcedure {
 		public override void gs() {
-			string owner = !AL.IsNullOrEmpty(w.GetAttribute("MessageId")) ? "messages/" + Uri.EscapeDataString(w.GetAttribute("MessageId")) : !AL.IsNullOrEmpty(w.GetAttribute("EventId")) ? "events/" + Uri.EscapeDataString(w.GetAttribute("EventId")) : null;
+			string owner = !AL.IsNullOrEmpty(Input.GetAttribute("MessageId")) ? "messages/" + Uri.EscapeDataString(Input.GetAttribute("MessageId")) : !AL.IsNullOrEmpty(Input.GetAttribute("EventId")) ? "events/" + Uri.EscapeDataString(Input.GetAttribute("EventId")) : null;
 			if (owner == null) {
 				throw GraphResources.K("500", "Column {0} is required", "MessageId");
 			}
-			string content = !AL.IsNullOrEmpty(w.GetAttribute("LocalFile")) ? AL.ToBase64(AL.ReadAllBytes(AL.FileSource(dcy, w.GetAttribute("LocalFile")))) : w.GetAttribute("ContentBytes");
-			Dictionary<string, object> body = new Dictionary<string, object> { { "@odata.type", "#microsoft.graph.fileAttachment" }, { "name", AL.DefaultIfEmpty(w.GetAttribute("FileName"), Path.GetFileName(w.GetAttribute("LocalFile"))) }, { "contentBytes", content } };
-			g = w.GetAttribute("url") + O + owner + "/attachments";
+			string content = !AL.IsNullOrEmpty(Input.GetAttribute("LocalFile")) ? AL.ToBase64(AL.ReadAllBytes(AL.FileSource(Context, Input.GetAttribute("LocalFile")))) : Input.GetAttribute("ContentBytes");
+			Dictionary<string, object> body = new Dictionary<string, object> { { "@odata.type", "#microsoft.graph.fileAttachment" }, { "name", AL.DefaultIfEmpty(Input.GetAttribute("FileName"), Path.GetFileName(Input.GetAttribute("LocalFile"))) }, { "contentBytes", content } };
+			g = Input.GetAttribute("url") + O + owner + "/attachments";
 			M = new JavaScriptSerializer().Serialize(body);
 		}
 	}
@@ -254,16 +254,16 @@ namespace ceo190K {
 	/// <summary>DOWNLOADATTACHMENTS: reads the attachments of a message or an event; with DownloadLocation each file is written there.</summary>
 	internal class GraphDownloadAttachmentsProcedure : GraphJsonProcedure {
 		public override void gs() {
-			string owner = !AL.IsNullOrEmpty(w.GetAttribute("MessageId")) ? "messages/" + Uri.EscapeDataString(w.GetAttribute("MessageId")) : !AL.IsNullOrEmpty(w.GetAttribute("EventId")) ? "events/" + Uri.EscapeDataString(w.GetAttribute("EventId")) : null;
+			string owner = !AL.IsNullOrEmpty(Input.GetAttribute("MessageId")) ? "messages/" + Uri.EscapeDataString(Input.GetAttribute("MessageId")) : !AL.IsNullOrEmpty(Input.GetAttribute("EventId")) ? "events/" + Uri.EscapeDataString(Input.GetAttribute("EventId")) : null;
 			if (owner == null) {
 				throw GraphResources.K("500", "Column {0} is required", "MessageId");
 			}
-			g = w.GetAttribute("url") + O + owner + "/attachments";
+			g = Input.GetAttribute("url") + O + owner + "/attachments";
 			f = "GET";
 		}
 
 		public override void gJ() {
-			string folder = w.GetAttribute("DownloadLocation");
+			string folder = Input.GetAttribute("DownloadLocation");
 			if (!AL.IsNullOrEmpty(folder)) {
 				Dictionary<string, object> answer = new JavaScriptSerializer().Deserialize<Dictionary<string, object>>(Q);
 				object value;
@@ -277,7 +277,7 @@ namespace ceo190K {
 					}
 				}
 			}
-			new ODataJsonRowReader(dcy).D(Q, "/json/value");
+			new ODataJsonRowReader(Context).D(Q, "/json/value");
 		}
 	}
 }

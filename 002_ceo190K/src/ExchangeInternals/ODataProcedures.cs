@@ -15,24 +15,24 @@ namespace ceo190K {
 		internal string contentType = "";
 
 		public void Run(OperationContext context) {
-			L(context);
+			Initialize(context);
 			K(context);
 		}
 
 		public void K(OperationContext context) {
-			allowResourceUrl = ddd.BoolProperty("AllowResourceUrl", allowResourceUrl);
-			w.SetAttribute("allowresourceurl", allowResourceUrl.ToString());
-			useSimpleNames = ddd.BoolProperty("UseSimpleNames", false);
-			entityBaseUrl = w.GetAttribute("url");
+			allowResourceUrl = Connection.BoolProperty("AllowResourceUrl", allowResourceUrl);
+			Input.SetAttribute("allowresourceurl", allowResourceUrl.ToString());
+			useSimpleNames = Connection.BoolProperty("UseSimpleNames", false);
+			entityBaseUrl = Input.GetAttribute("url");
 			if (!AL.IsNullOrEmpty(entityBaseUrl) && !entityBaseUrl.EndsWith("/")) {
 				entityBaseUrl += "/";
 			}
-			w.SetAttribute("addHeadersToOutput", "true");
-			if (ddl && AL.IsNullOrEmpty(ddd.GetConnectionProperty("_sapcsrftoken"))) {
-				w.AddIndexed("header:name", "X-CSRF-Token");
-				w.AddIndexed("header:value", "Fetch");
+			Input.SetAttribute("addHeadersToOutput", "true");
+			if (UseCsrfToken && AL.IsNullOrEmpty(Connection.GetConnectionProperty("_sapcsrftoken"))) {
+				Input.AddIndexed("header:name", "X-CSRF-Token");
+				Input.AddIndexed("header:value", "Fetch");
 			}
-			context.Run(new ODataServiceDocumentOperation(), w, this);
+			context.Run(new ODataServiceDocumentOperation(), Input, this);
 		}
 
 		public string Describe() {
@@ -40,7 +40,7 @@ namespace ceo190K {
 		}
 
 		public virtual void Receive(OperationItem row) {
-			string dataFormat = ddd.GetConnectionProperty("DataFormat");
+			string dataFormat = Connection.GetConnectionProperty("DataFormat");
 			if (AL.IsNullOrEmpty(contentType) && !AL.IsNullOrEmpty(row.GetAttribute("contenttype")) && (AL.IsNullOrEmpty(dataFormat) || AL.EqualsIgnoreCase(dataFormat, "AUTO"))) {
 				contentType = row.GetAttribute("contenttype");
 			}
@@ -48,31 +48,31 @@ namespace ceo190K {
 			string name = row.GetAttribute("name");
 			string title = AL.DefaultIfEmpty(row.GetAttribute("title"), name);
 			if (!seenNames.Contains(title) && !AL.IsNullOrEmpty(kind) && (kind.Equals("EntitySet") || kind.Equals("Singleton"))) {
-				dcy.SetOutput("TableName", bL(useSimpleNames ? AL.LastNamePart(title) : title));
-				dcy.SetOutput("other:TableRealName", name);
+				Context.SetOutput("TableName", bL(useSimpleNames ? AL.LastNamePart(title) : title));
+				Context.SetOutput("other:TableRealName", name);
 				string href = row.GetAttribute("href");
 				if (AL.IsNullOrEmpty(href)) {
 					href = entityBaseUrl + AL.EscapeUrl(name);
 				}
-				dcy.SetOutput("other:TableHref", href);
-				dcy.SetOutput("other:TableKind", kind);
-				dcy.SetOutput("other:ContentType", contentType);
-				if (allowResourceUrl && !AL.IsNullOrEmpty(row.GetAttribute("href")) && AL.DefaultIfEmpty(ddd.GetConnectionProperty("Url"), "").Contains(row.GetAttribute("href"))) {
-					dcy.SetOutput("other:IsResourceURL", "true");
-					dcy.SetOutput("Description", "The ResourceUrl table.");
+				Context.SetOutput("other:TableHref", href);
+				Context.SetOutput("other:TableKind", kind);
+				Context.SetOutput("other:ContentType", contentType);
+				if (allowResourceUrl && !AL.IsNullOrEmpty(row.GetAttribute("href")) && AL.DefaultIfEmpty(Connection.GetConnectionProperty("Url"), "").Contains(row.GetAttribute("href"))) {
+					Context.SetOutput("other:IsResourceURL", "true");
+					Context.SetOutput("Description", "The ResourceUrl table.");
 				} else {
-					dcy.SetOutput("other:IsResourceURL", "false");
+					Context.SetOutput("other:IsResourceURL", "false");
 				}
 				seenNames.Add(name);
-				dcy.Publish();
+				Context.Publish();
 			}
 			if (!AL.IsNullOrEmpty(row.GetAttribute("_odataserviceurl"))) {
-				ddd.SetConnectionProperty("_odataserviceurl", row.GetAttribute("_odataserviceurl"));
+				Connection.SetConnectionProperty("_odataserviceurl", row.GetAttribute("_odataserviceurl"));
 			}
 			if (!AL.IsNullOrEmpty(row.GetAttribute("_odatatablefeeddata"))) {
-				ddd.SetConnectionProperty("_odatatablefeeddata", row.GetAttribute("_odatatablefeeddata"));
+				Connection.SetConnectionProperty("_odatatablefeeddata", row.GetAttribute("_odatatablefeeddata"));
 			}
-			S(ddl, ddd, row);
+			S(UseCsrfToken, Connection, row);
 		}
 	}
 

@@ -5,87 +5,87 @@ using EvdeFen.Sql;
 
 namespace ceo190K {
 	/// <summary>
-	/// The request builder of the OData layer, its instance side: L takes the operation's context,
-	/// input (w, with the error paths of a response), connection (ddd) and its settings (service URL
-	/// X, id URLs dda, ETags ddb, the select list q, CSRF tokens ddl, the server time zone ddg, the
-	/// date formats f, I and Q, the OData version W); it builds key predicates (l) and publishes each
+	/// The request builder of the OData layer, its instance side: Initialize takes the operation's Context,
+	/// Input (with the error paths of a response), Connection and its settings (ServiceUrl,
+	/// UseIdUrl, UseETags, IncludeSelect, UseCsrfToken, ServerTimeZone, the
+	/// date formats, the OData version ODataVersionNumber); it builds key predicates (l) and publishes each
 	/// row a response gave (i) under the names of the table's columns (o).
 	/// </summary>
 	internal partial class ODataRequestBuilder {
-		protected internal OperationContext dcy = null;
-		protected internal OperationItem w = null;
-		protected internal ExchangeDataConnection ddd = null;
-		protected internal string X = "";
-		protected internal bool dda = false;
-		protected internal bool ddb = true;
-		protected internal bool q = true;
-		protected internal bool ddl = false;
-		protected internal string ddg = null;
+		protected internal OperationContext Context = null;
+		protected internal OperationItem Input = null;
+		protected internal ExchangeDataConnection Connection = null;
+		protected internal string ServiceUrl = "";
+		protected internal bool UseIdUrl = false;
+		protected internal bool UseETags = true;
+		protected internal bool IncludeSelect = true;
+		protected internal bool UseCsrfToken = false;
+		protected internal string ServerTimeZone = null;
 		/// <summary>Whether the query translator sends the whole criteria of a navigation (ODataQueryTranslator.Pm).</summary>
-		protected internal bool ddj = false;
+		protected internal bool SendWholeNavigationCriteria = false;
 		/// <summary>Whether a LIMIT cut the page, so more rows may follow.</summary>
-		protected internal bool dcz = false;
+		protected internal bool PageCut = false;
 		/// <summary>The OData version an operation sets for itself (before the connection's).</summary>
-		protected internal string dde = "";
+		protected internal string OperationODataVersion = "";
 		private string dateFormat = "yyyy-MM-dd";
 		private string dateTimeFormat = "yyyy-MM-dd'T'HH:mm:ss";
 		private string dateTimeOffsetFormat = "yyyy-MM-dd'T'HH:mm:ss.fffzzz";
 
-		protected internal void L(OperationContext context) {
-			dcy = context;
-			w = new OperationItem();
-			AL.CopyAttributes(context.Input(), w, false);
-			AL.SetErrorPaths(w, ODataErrorPaths.r, ODataErrorPaths.g);
-			ddd = (ExchangeDataConnection)context.GetObject("connection");
-			if (!AL.IsNullOrEmpty(ddd.GetConnectionProperty("DateTimeFormat"))) dateTimeFormat = ddd.GetConnectionProperty("DateTimeFormat");
-			if (!AL.IsNullOrEmpty(ddd.GetConnectionProperty("DateFormat"))) dateFormat = ddd.GetConnectionProperty("DateFormat");
-			if (!AL.IsNullOrEmpty(ddd.GetConnectionProperty("DateTimeOffsetFormat"))) dateTimeOffsetFormat = ddd.GetConnectionProperty("DateTimeOffsetFormat");
-			if (!AL.IsNullOrEmpty(ddd.GetConnectionProperty("ServerTimeZone"))) {
-				ddg = ddd.GetConnectionProperty("ServerTimeZone");
-				w.SetAttribute("convertToTimezone", ddg);
+		protected internal void Initialize(OperationContext context) {
+			Context = context;
+			Input = new OperationItem();
+			AL.CopyAttributes(context.Input(), Input, false);
+			AL.SetErrorPaths(Input, ODataErrorPaths.r, ODataErrorPaths.g);
+			Connection = (ExchangeDataConnection)context.GetObject("connection");
+			if (!AL.IsNullOrEmpty(Connection.GetConnectionProperty("DateTimeFormat"))) dateTimeFormat = Connection.GetConnectionProperty("DateTimeFormat");
+			if (!AL.IsNullOrEmpty(Connection.GetConnectionProperty("DateFormat"))) dateFormat = Connection.GetConnectionProperty("DateFormat");
+			if (!AL.IsNullOrEmpty(Connection.GetConnectionProperty("DateTimeOffsetFormat"))) dateTimeOffsetFormat = Connection.GetConnectionProperty("DateTimeOffsetFormat");
+			if (!AL.IsNullOrEmpty(Connection.GetConnectionProperty("ServerTimeZone"))) {
+				ServerTimeZone = Connection.GetConnectionProperty("ServerTimeZone");
+				Input.SetAttribute("convertToTimezone", ServerTimeZone);
 			}
-			w.SetAttribute("datetimeoffsetformat", dateTimeOffsetFormat);
-			w.SetAttribute("datetimeformat", dateTimeFormat);
-			w.SetAttribute("dateformat", dateFormat);
-			if (AL.IsNullOrEmpty(X)) {
-				X = ddd.GetConnectionProperty("Url") ?? "";
-				if (X.Length > 0 && !X.EndsWith("/")) {
-					X += "/";
+			Input.SetAttribute("datetimeoffsetformat", dateTimeOffsetFormat);
+			Input.SetAttribute("datetimeformat", dateTimeFormat);
+			Input.SetAttribute("dateformat", dateFormat);
+			if (AL.IsNullOrEmpty(ServiceUrl)) {
+				ServiceUrl = Connection.GetConnectionProperty("Url") ?? "";
+				if (ServiceUrl.Length > 0 && !ServiceUrl.EndsWith("/")) {
+					ServiceUrl += "/";
 				}
 			}
-			dda = ddd.BoolProperty("useidurl", dda);
-			ddb = ddd.BoolProperty("useetags", ddb);
-			q = !ddd.BoolProperty("ExcludeSelect", false);
-			ddl = ddd.BoolProperty("UseCSRFToken", ddl);
+			UseIdUrl = Connection.BoolProperty("useidurl", UseIdUrl);
+			UseETags = Connection.BoolProperty("useetags", UseETags);
+			IncludeSelect = !Connection.BoolProperty("ExcludeSelect", false);
+			UseCsrfToken = Connection.BoolProperty("UseCSRFToken", UseCsrfToken);
 		}
 
-		protected internal string f() { return dateFormat; }
-		protected internal string I() { return dateTimeFormat; }
-		protected internal string Q() { return dateTimeOffsetFormat; }
+		protected internal string DateFormat() { return dateFormat; }
+		protected internal string DateTimeFormat() { return dateTimeFormat; }
+		protected internal string DateTimeOffsetFormat() { return dateTimeOffsetFormat; }
 
 		/// <summary>The OData version: the connection's ODataVersion (unless AUTO), else the one detected, else what the service's metadata said, else 3.0.</summary>
 		protected internal string GetODataVersion() {
-			if (!AL.IsNullOrEmpty(dde)) return dde;
-			string version = ddd.GetConnectionProperty("ODataVersion");
+			if (!AL.IsNullOrEmpty(OperationODataVersion)) return OperationODataVersion;
+			string version = Connection.GetConnectionProperty("ODataVersion");
 			if (!AL.IsNullOrEmpty(version) && !version.ToUpper().Equals("AUTO")) return version;
-			version = ddd.GetConnectionProperty("_DetectedODataVersion");
+			version = Connection.GetConnectionProperty("_DetectedODataVersion");
 			if (!AL.IsNullOrEmpty(version)) return version;
-			string source = AL.DefaultIfEmpty(ddd.GetConnectionProperty("HTTPTestFile"), ddd.GetConnectionProperty("Url"));
+			string source = AL.DefaultIfEmpty(Connection.GetConnectionProperty("HTTPTestFile"), Connection.GetConnectionProperty("Url"));
 			version = ODataMetadataParser.r(source);
 			return AL.IsNullOrEmpty(version) || version == "-1.0" ? "3.0" : version;
 		}
 
-		protected internal double W() {
+		protected internal double ODataVersionNumber() {
 			return AL.ParseDouble(GetODataVersion(), 3, CultureInfo.InvariantCulture);
 		}
 
-		protected internal void S(OperationItem state) {
+		protected internal void SetODataVersion(OperationItem state) {
 			state.SetAttribute("odataversion", GetODataVersion());
 		}
 
 		/// <summary>The format of the table (other:ContentType), when it names one.</summary>
-		protected internal void T(OperationItem state, TableInfo table) {
-			string format = AL.DefaultIfEmpty(ddd.GetConnectionProperty("Format"), table == null ? "" : table.GetExtraInfo("other:ContentType"));
+		protected internal void SetFormat(OperationItem state, TableInfo table) {
+			string format = AL.DefaultIfEmpty(Connection.GetConnectionProperty("Format"), table == null ? "" : table.GetExtraInfo("other:ContentType"));
 			if (!AL.IsNullOrEmpty(format)) {
 				state.SetAttribute("format", format);
 			}
@@ -98,7 +98,7 @@ namespace ceo190K {
 		protected internal virtual string l(TypedHashtable<string, ODataColumn> columns, TableInfo table, double version, bool ignoreId, OperationItem row, string value) {
 			TextBuilder builder = new TextBuilder();
 			string href = table.GetExtraInfo("other:TableHref");
-			if (dda && !ignoreId && row != null) {
+			if (UseIdUrl && !ignoreId && row != null) {
 				return row.GetAttribute("id");
 			}
 			List<string[]> keys = new List<string[]>();
@@ -111,7 +111,7 @@ namespace ceo190K {
 					keys.Add(new string[] { name, AL.DefaultIfEmpty(column.h, Q(column.dgd)), literal });
 				}
 			} else if (row != null) {
-				foreach (ColumnInfo column in QueryHelpers.GetColumns(dcy, table.GetCatalogName(), table.GetSchemaName(), table.GetTableName())) {
+				foreach (ColumnInfo column in QueryHelpers.GetColumns(Context, table.GetCatalogName(), table.GetSchemaName(), table.GetTableName())) {
 					if (!AL.ParseBool(column.GetExtraInfo("other:internalkey"), false)) continue;
 					string name = AL.DefaultIfEmpty(column.GetExtraInfo("other:internalcolumnname"), column.GetColumnName());
 					keys.Add(new string[] { name, AL.DefaultIfEmpty(column.GetExtraInfo("other:internaldatatype"), j(column.GetDataType())), row.GetAttribute(name) });
@@ -119,7 +119,7 @@ namespace ceo190K {
 			}
 			foreach (string[] key in keys) {
 				if (key[0].StartsWith("EvdeFen.") || AL.IsNullOrEmpty(key[2])) continue;
-				string literal = ODataLiterals.H(key[1], key[2], version, "", false, dateFormat, dateTimeFormat, dateTimeOffsetFormat, ddg, true);
+				string literal = ODataLiterals.H(key[1], key[2], version, "", false, dateFormat, dateTimeFormat, dateTimeOffsetFormat, ServerTimeZone, true);
 				builder.Append(builder.Length() == 0 ? href + "(" : ",");
 				builder.Append(keys.Count > 1 ? AL.EscapeUrl(key[0]) + "=" + literal : literal);
 			}
@@ -135,7 +135,7 @@ namespace ceo190K {
 		/// the time zone, the reflected values, and "count|next link" as rows@next when more rows follow.
 		/// </summary>
 		protected internal virtual void i(OperationItem row, bool remap, TypedHashtable<string, string> aliases, string rootName, string nextLink, int count, bool hasMore, int maxRows, TypedHashtable<string, string> extras, SimpleList<string> dateTimeColumns) {
-			OperationItem output = dcy.Output();
+			OperationItem output = Context.Output();
 			if (row.ne()) {
 				output.nv(true);
 				output.nk((OrderedNameMap)row.nc());
@@ -175,25 +175,25 @@ namespace ceo190K {
 				string text = output.GetAttribute(name);
 				if (!AL.IsNullOrEmpty(text) && places != null && places.ContainsKey(name)) {
 					DateTime date = DateTime.Parse(text, CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal | DateTimeStyles.AssumeUniversal);
-					TimeZoneInfo zone = TimeZoneInfo.FindSystemTimeZoneById(ddg);
+					TimeZoneInfo zone = TimeZoneInfo.FindSystemTimeZoneById(ServerTimeZone);
 					((ObjectList)output.nt())[Convert.ToInt32(places.Get(name))] = TimeZoneInfo.ConvertTimeFromUtc(date, zone).ToString("yyyy-MM-dd'T'HH:mm:ss", CultureInfo.InvariantCulture);
 				}
 			}
 			if (!(count >= maxRows && maxRows > 0)) {
 				foreach (object key in extras.Keys) {
-					dcy.SetOutput((string)key, extras.Get((string)key));
+					Context.SetOutput((string)key, extras.Get((string)key));
 				}
 				if (!AL.IsNullOrEmpty(nextLink) && hasMore) {
-					dcy.SetOutput("rows@next", count + "|" + nextLink);
+					Context.SetOutput("rows@next", count + "|" + nextLink);
 				}
 			}
-			dcy.Publish();
+			Context.Publish();
 		}
 
 		/// <summary>The names a response gives the table's columns (their internal names, '.' and '/' as '_', lower case), with the column each stands for; the ETag as etag.</summary>
 		public virtual TypedHashtable<string, string> o(ColumnInfo[] columns, bool skipEtag) {
 			TypedHashtable<string, string> aliases = new TypedHashtable<string, string>();
-			if (ddb) {
+			if (UseETags) {
 				aliases.Put("_@etag", "etag");
 				aliases.Put("entry:entry_etag", "etag");
 				aliases.Put("odata.etag", "etag");
@@ -204,7 +204,7 @@ namespace ceo190K {
 				name = name.Replace(".", "_").Replace("/", "_");
 				if (StringHelpers.EqualsIgnoreCase(name, column.GetColumnName())) continue;
 				name = name.ToLower();
-				if (!skipEtag && ddb && name.IndexOf("etag") == 0) continue;
+				if (!skipEtag && UseETags && name.IndexOf("etag") == 0) continue;
 				aliases.Put(name, column.GetColumnName().ToLower());
 			}
 			return aliases;

@@ -21,8 +21,8 @@ internal class GraphJsonProcedure:ODataRequestBuilder,IOperation{
   }
   
   public virtual void o(OperationContext context){
-    L(context);
-    GraphHelpers.SetAccessToken(w);
+    Initialize(context);
+    GraphHelpers.SetAccessToken(Input);
     ResolveRoute((ExchangeDataConnection)context.GetObject("connection"));
 
     //all commands here are the same operation
@@ -35,7 +35,7 @@ internal class GraphJsonProcedure:ODataRequestBuilder,IOperation{
   }
   
   public virtual void E(){
-    OperationItem input=w;
+    OperationItem input=Input;
   	AL.SetErrorPaths(input, ODataErrorPaths.r, ODataErrorPaths.g);
 
     HttpRequestSettings request = new HttpRequestSettings(input);
@@ -61,8 +61,8 @@ internal class GraphJsonProcedure:ODataRequestBuilder,IOperation{
   }
   
   public virtual void gJ(){
-    dcy.SetOutput("Success","true");
-    dcy.Publish();
+    Context.SetOutput("Success","true");
+    Context.Publish();
   }
 
 	/// <summary>

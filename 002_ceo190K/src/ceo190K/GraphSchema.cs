@@ -6,7 +6,7 @@ using EvdeFen.Sql;
 namespace ceo190K {
   internal class GraphListViewsProcedure : ODataEntityLister, IOperation {
     public void Run(OperationContext output) {
-      dda = false;
+      UseIdUrl = false;
 
       i(output, "EventInstances", GraphHelpers.GraphRoot((ExchangeDataConnection)output.GetObject("connection")) + "me/events/{id}/instances", "EntitySet", "event", null, "events/{eventId}/instances");
 
@@ -57,9 +57,9 @@ namespace ceo190K {
     public override void gs() {
       resultPath = "/json/";
 
-      string url = w.GetAttribute("url");
-      string DestinationId = w.GetAttribute("DestinationId");
-      string MessageId = w.GetAttribute("MessageId");
+      string url = Input.GetAttribute("url");
+      string DestinationId = Input.GetAttribute("DestinationId");
+      string MessageId = Input.GetAttribute("MessageId");
 
       g = url + O + "messages/" + Uri.EscapeDataString(MessageId ?? "") + "/move";
       M = "{\"DestinationId\":\"" + EscapeJson(DestinationId) + "\"}";
@@ -82,7 +82,7 @@ namespace ceo190K {
     }
 
     public override void gJ() {
-      ODataJsonRowReader writer = new ODataJsonRowReader(dcy);
+      ODataJsonRowReader writer = new ODataJsonRowReader(Context);
       writer.m(false);
       writer.D(Q, resultPath);
     }
@@ -756,10 +756,10 @@ namespace ceo190K {
   }
   internal class GraphReplyToMessageProcedure : GraphJsonProcedure {
     public override void gs() {
-      string url = w.GetAttribute("url");
-      string Comment = w.GetAttribute("Comment");
-      bool toAll = AL.ParseBool(w.GetAttribute("toAll"), false);
-      string MessageId = w.GetAttribute("MessageId");
+      string url = Input.GetAttribute("url");
+      string Comment = Input.GetAttribute("Comment");
+      bool toAll = AL.ParseBool(Input.GetAttribute("toAll"), false);
+      string MessageId = Input.GetAttribute("MessageId");
       string json = "{\"comment\":\"" + EscapeJson(Comment) + "\"}";
       
       g = url + O + "messages/" + Uri.EscapeDataString(MessageId ?? "") + "/reply" + (toAll ? "All" : "");
@@ -786,11 +786,11 @@ namespace ceo190K {
   internal class GraphRespondToEventProcedure : GraphJsonProcedure {
     internal static byte[] sm;
     public override void gs() {
-      string url = w.GetAttribute("url");
-      string responseType = w.GetAttribute("ResponseType");
-      string eventId = w.GetAttribute("EventId");
-      bool sendResponse = AL.ParseBool(w.GetAttribute("SendResponse"), true);
-      string comment = w.GetAttribute("Comment");
+      string url = Input.GetAttribute("url");
+      string responseType = Input.GetAttribute("ResponseType");
+      string eventId = Input.GetAttribute("EventId");
+      bool sendResponse = AL.ParseBool(Input.GetAttribute("SendResponse"), true);
+      string comment = Input.GetAttribute("Comment");
 
       if (AL.IsNullOrEmpty(eventId)) {
         throw GraphResources.K("500", "Column {0} is required", "EventId");

@@ -15,22 +15,22 @@ namespace ceo190K
         /// </summary>
         public override void gs()
         {
-            String x = w.GetAttribute("url");
+            String x = Input.GetAttribute("url");
             /// Build JSON to send email
-            String idv = w.GetAttribute("Id");
-            String AttachmentsJSONv = AL.DefaultIfEmpty(w.GetAttribute("Attachments"), "");
-            Boolean fe = AL.IsNullOrEmpty(w.GetAttribute("FileName"));
+            String idv = Input.GetAttribute("Id");
+            String AttachmentsJSONv = AL.DefaultIfEmpty(Input.GetAttribute("Attachments"), "");
+            Boolean fe = AL.IsNullOrEmpty(Input.GetAttribute("FileName"));
             if (!fe)
             {
-                String FileAttachment = w.GetAttribute("FileName") + ",";
-                fe = AL.IsNullOrEmpty(w.GetAttribute("LocalFile"));
+                String FileAttachment = Input.GetAttribute("FileName") + ",";
+                fe = AL.IsNullOrEmpty(Input.GetAttribute("LocalFile"));
                 if (!fe)
                 {
-                    FileAttachment += "@" + w.GetAttribute("LocalFile");
+                    FileAttachment += "@" + Input.GetAttribute("LocalFile");
                 }
                 else
                 {
-                    FileAttachment += w.GetAttribute("ContentBytes");
+                    FileAttachment += Input.GetAttribute("ContentBytes");
                 }
                 AttachmentsJSONv = FileAttachment + ";" + AttachmentsJSONv;
             }
@@ -45,15 +45,15 @@ namespace ceo190K
             {
             for (int i = 0; i < fin.Length; i++)
             {
-                fe = AL.IsNullOrEmpty(w.GetAttribute(fin[i]));
+                fe = AL.IsNullOrEmpty(Input.GetAttribute(fin[i]));
                 if (!fe)
                 {
-                    String val = w.GetAttribute(fin[i]);
+                    String val = Input.GetAttribute(fin[i]);
 
                     fe = !fin[i].Equals("ToRecipients");
                     if (!fe)
                     {
-                        String[] arr = AL.Split(w.GetAttribute(fin[i]), ";");
+                        String[] arr = AL.Split(Input.GetAttribute(fin[i]), ";");
                         val = "[";
                         foreach (String s in arr)
                         {
@@ -85,7 +85,7 @@ namespace ceo190K
                         if (!fe)
                         {
                             String file = arrA[1].Substring(1);
-                            Byte[] FileBytes = AL.ReadAllBytes((IByteSource)AL.FileSource(dcy, file));
+                            Byte[] FileBytes = AL.ReadAllBytes((IByteSource)AL.FileSource(Context, file));
                             attJSON = attJSON + AL.ToBase64(FileBytes);
                         }
                         else

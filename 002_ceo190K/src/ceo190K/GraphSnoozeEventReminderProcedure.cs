@@ -15,9 +15,9 @@ namespace ceo190K
         /// </summary>
         public override void gs()
         {
-            String x = w.GetAttribute("url");
+            String x = Input.GetAttribute("url");
             /// Build the request for the SnoozeEventReminder method
-            String EventId = w.GetAttribute("EventId");
+            String EventId = Input.GetAttribute("EventId");
             if (AL.IsNullOrEmpty(EventId))
             {
                 Object[] args;
@@ -26,8 +26,8 @@ namespace ceo190K
                 throw GraphResources.K("500", "Column {0} is required", args);
             }
 
-            String localTime = w.GetAttribute("dateTime");
-            String timeZone = w.GetAttribute("timeZone");
+            String localTime = Input.GetAttribute("dateTime");
+            String timeZone = Input.GetAttribute("timeZone");
             if (AL.IsNullOrEmpty(localTime) || AL.IsNullOrEmpty(timeZone))
             {
                 Object[] args;

@@ -15,20 +15,20 @@ namespace ceo190K
         /// </summary>
         public void Run(OperationContext connectionProperties)
         {
-            base.L(connectionProperties);
-            this.dde = "4.0";
-            GraphHelpers.SetAccessToken(this.w);
+            base.Initialize(connectionProperties);
+            this.OperationODataVersion = "4.0";
+            GraphHelpers.SetAccessToken(this.Input);
 
-            String uri = GraphHelpers.GraphRoot(this.ddd) + "me";
-            if (GraphSignIn.IsApplication(this.ddd))
+            String uri = GraphHelpers.GraphRoot(this.Connection) + "me";
+            if (GraphSignIn.IsApplication(this.Connection))
             {
-                uri = GraphHelpers.GraphRoot(this.ddd) + "users?$top=1";
+                uri = GraphHelpers.GraphRoot(this.Connection) + "users?$top=1";
             }
 
-            HttpRequestSettings r1 = new HttpRequestSettings(this.w);
+            HttpRequestSettings r1 = new HttpRequestSettings(this.Input);
             HttpExchange pingD = new HttpExchange(r1);
             r1.SetAccept("application/json");
-            r1.SetAuthorization("Bearer " + this.w.GetAttribute("oauthaccesstoken"));
+            r1.SetAuthorization("Bearer " + this.Input.GetAttribute("oauthaccesstoken"));
             r1.SetContentType("application/json");
             r1.SetUrl(uri);
             try

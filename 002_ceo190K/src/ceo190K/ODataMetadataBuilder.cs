@@ -4,7 +4,7 @@ namespace ceo190K {
 
     internal class ODataMetadataBuilder : ODataRequestBuilder, IOperation {
         public void Run(OperationContext connection) {
-            this.L(connection);
+            this.Initialize(connection);
             p(connection);
         }
 
@@ -16,19 +16,19 @@ namespace ceo190K {
             }
 
             resultColumns.Clear();
-            bool allowResourceUrl = ddd.BoolProperty("AllowResourceUrl", false);
+            bool allowResourceUrl = Connection.BoolProperty("AllowResourceUrl", false);
             if (this.includeLinkedColumns) {
-                this.includeLinkedColumns = ddd.BoolProperty("IncludeLinkedColumns", this.includeLinkedColumns);
+                this.includeLinkedColumns = Connection.BoolProperty("IncludeLinkedColumns", this.includeLinkedColumns);
             }
 
-            w.SetAttribute("allowresourceurl", allowResourceUrl ? "true" : "false");
+            Input.SetAttribute("allowresourceurl", allowResourceUrl ? "true" : "false");
             TableInfo tableInfo = null;
-            navigationPropertiesAsViews = ddd.BoolProperty("NavigationPropertiesAsViews", navigationPropertiesAsViews);
-            this.supportsExpand = ddd.BoolProperty("SupportsExpand", this.supportsExpand);
+            navigationPropertiesAsViews = Connection.BoolProperty("NavigationPropertiesAsViews", navigationPropertiesAsViews);
+            this.supportsExpand = Connection.BoolProperty("SupportsExpand", this.supportsExpand);
             // A second, differently spelled property key is read only when the first setting left
             // views off.
             if (!navigationPropertiesAsViews) {
-                navigationPropertiesAsViews = ddd.BoolProperty("NavigationProperitesAsViews", false);
+                navigationPropertiesAsViews = Connection.BoolProperty("NavigationProperitesAsViews", false);
             }
 
             // Table info is fetched only when a table is named and either views or resource URLs
@@ -44,35 +44,35 @@ namespace ceo190K {
             // RunAndPublish is called.
             if (tableInfo != null && (AL.EqualsIgnoreCase(tableInfo.GetExtraInfo("other:TableKind"), "navigation_set") || AL.EqualsIgnoreCase(tableInfo.GetExtraInfo("other:TableKind"), "navigation_single"))) {
                 isNavigationTable = true;
-                connection.RunAndPublish(reader, w);
+                connection.RunAndPublish(reader, Input);
             } else {
                 // entityset is sent only when it differs from the table name.
                 if (tableName != null && !tableName.Equals(entitySetName)) {
-                    w.SetAttribute("entityset", entitySetName);
+                    Input.SetAttribute("entityset", entitySetName);
                 }
 
                 if (allowResourceUrl) {
-                    w.SetAttribute("_odataserviceurl", ddd.GetConnectionProperty("_odataserviceurl"));
+                    Input.SetAttribute("_odataserviceurl", Connection.GetConnectionProperty("_odataserviceurl"));
                     isResourceUrl = tableInfo != null && AL.ParseBool(tableInfo.GetExtraInfo("other:IsResourceURL"), false);
                     if (isResourceUrl) {
-                        w.SetAttribute("_odatatablefeeddata", ddd.GetConnectionProperty("_odatatablefeeddata"));
+                        Input.SetAttribute("_odatatablefeeddata", Connection.GetConnectionProperty("_odatatablefeeddata"));
                     } else {
-                        w.nP("_odatatablefeeddata");
+                        Input.nP("_odatatablefeeddata");
                     }
                 }
 
-                connection.RunAndPublish(reader, w);
+                connection.RunAndPublish(reader, Input);
             }
 
-            columnSize = ddd.GetConnectionProperty("ColumnSize");
-            defaultColumnSize = ddd.GetConnectionProperty("DefaultColumnSize");
+            columnSize = Connection.GetConnectionProperty("ColumnSize");
+            defaultColumnSize = Connection.GetConnectionProperty("DefaultColumnSize");
             if (!AL.IsNullOrEmpty(tableName)) {
                 LoadTableHrefs();
             }
 
             try {
                 // Failure to read the real table names is ignored. Names then stay as generated.
-                TableInfo[] tables = ddd.GetTables(dcy.GetInput("catalogname"), dcy.GetInput("schemaname"), null);
+                TableInfo[] tables = Connection.GetTables(Context.GetInput("catalogname"), Context.GetInput("schemaname"), null);
 
                 foreach (TableInfo table in tables) {
                     // Only tables whose real name differs from their listed name are remapped.
@@ -83,7 +83,7 @@ namespace ceo190K {
             } catch (Exception) {
             }
 
-            dcy.Output().nv(true);
+            Context.Output().nv(true);
 
             EdmModel metadata = reader.m();
 
@@ -103,14 +103,14 @@ namespace ceo190K {
             }
 
             // The detected OData version is stored only if none is recorded yet.
-            if (AL.IsNullOrEmpty(ddd.GetConnectionProperty("_DetectedODataVersion"))) {
-                ddd.SetConnectionProperty("_DetectedODataVersion", metadata.I + "");
+            if (AL.IsNullOrEmpty(Connection.GetConnectionProperty("_DetectedODataVersion"))) {
+                Connection.SetConnectionProperty("_DetectedODataVersion", metadata.I + "");
             }
         }
 
         private void LoadTableHrefs() {
             try {
-                TableInfo[] tables = ddd.GetTables(ddd.GetCatalogName(), ddd.GetSchemaName(), null);
+                TableInfo[] tables = Connection.GetTables(Connection.GetCatalogName(), Connection.GetSchemaName(), null);
 
                 foreach (TableInfo table in tables) {
                     string href = table.GetExtraInfo("other:TableHref");
@@ -140,11 +140,11 @@ namespace ceo190K {
 
             foreach (EdmSchema root in metadata.U) {
                 foreach (EdmEntitySet link in root.O) {
-                    if (dda) {
+                    if (UseIdUrl) {
                         AddIdPseudoColumn(link.b.M, link.K, link.b.G);
                     }
 
-                    if (ddb) {
+                    if (UseETags) {
                         AddEtagPseudoColumn(link.b.M, link.K, link.b.G);
                     }
 
@@ -169,11 +169,11 @@ namespace ceo190K {
                     entity = root.B.Get(root.I + "." + entityType);
                 }
                 if (entity != null) {
-                    if (dda) {
+                    if (UseIdUrl) {
                         AddIdPseudoColumn(entityType, table, entity.G);
                     }
 
-                    if (ddb) {
+                    if (UseETags) {
                         AddEtagPseudoColumn(entityType, table, entity.G);
                     }
 
@@ -198,11 +198,11 @@ namespace ceo190K {
                     }
                 }
                 if (link != null) {
-                    if (dda) {
+                    if (UseIdUrl) {
                         AddIdPseudoColumn(link.H, table, link.b.G);
                     }
 
-                    if (ddb) {
+                    if (UseETags) {
                         AddEtagPseudoColumn(link.H, table, link.b.G);
                     }
 
@@ -262,7 +262,7 @@ namespace ceo190K {
         }
 
         protected internal virtual void AddNavigationViews(EdmModel metadata, OperationContext connection) {
-            bool useSimpleNames = ddd.BoolProperty("UseSimpleNames", false);
+            bool useSimpleNames = Connection.BoolProperty("UseSimpleNames", false);
             foreach (EdmSchema root in metadata.U) {
                 foreach (EdmEntitySet link in root.O) {
                     foreach (EdmNavigationProperty navProperty in link.b.U) {
@@ -413,7 +413,7 @@ namespace ceo190K {
             // A real key is reported as the key only when the Id pseudo-column is off, so the Id
             // column stays the only key. Field i always keeps the true key flag, and WriteColumn
             // emits it as other:internalkey.
-            column.dgi = !dda && property.D;
+            column.dgi = !UseIdUrl && property.D;
             column.i = property.D;
             column.W = property.T;
             column.q = table;
@@ -703,7 +703,7 @@ namespace ceo190K {
         }
 
         protected internal virtual void AddPseudoColumns(string entityType, string schemaNamespace, string table) {
-            string pseudoColumns = ddd.GetConnectionProperty("pseudocolumns");
+            string pseudoColumns = Connection.GetConnectionProperty("pseudocolumns");
             if (!AL.IsNullOrEmpty(pseudoColumns)) {
                 // Filter, DirectURL, HTTPMethod and URLType are added only when the pseudocolumns
                 // setting contains "*". Each is skipped if a real column already uses that name.
@@ -794,31 +794,31 @@ namespace ceo190K {
             }
 
             // When Etag support is on, the Etag column is marked as usable in WHERE clauses.
-            if (ddb && AL.EqualsIgnoreCase(column.A, "etag")) {
-                dcy.SetOutput("other:IsValidInWhere", "true");
+            if (UseETags && AL.EqualsIgnoreCase(column.A, "etag")) {
+                Context.SetOutput("other:IsValidInWhere", "true");
             }
 
-            dcy.SetOutput("ColumnName", ODataRequestBuilder.bL(column.A));
-            dcy.SetOutput("IsKey", column.dgi ? "true" : "false");
+            Context.SetOutput("ColumnName", ODataRequestBuilder.bL(column.A));
+            Context.SetOutput("IsKey", column.dgi ? "true" : "false");
             if (!column.W) {
-                dcy.SetOutput("IsNullable", "false");
+                Context.SetOutput("IsNullable", "false");
             }
 
             // Collection columns are always reported as string, whatever their element type.
             if (!column.dgj) {
-                dcy.SetOutput("DataTypeName", ODataRequestBuilder.Q(column.dgd));
+                Context.SetOutput("DataTypeName", ODataRequestBuilder.Q(column.dgd));
             } else {
-                dcy.SetOutput("DataTypeName", "string");
+                Context.SetOutput("DataTypeName", "string");
             }
 
-            dcy.SetOutput("IsReadOnly", column.V ? "true" : "false");
-            dcy.SetOutput("ColumnSize", column.E ?? "");
+            Context.SetOutput("IsReadOnly", column.V ? "true" : "false");
+            Context.SetOutput("ColumnSize", column.E ?? "");
             if (column.t > 0) {
-                dcy.SetOutput("NumericScale", "" + column.t);
+                Context.SetOutput("NumericScale", "" + column.t);
             }
 
             if (column.R > 0) {
-                dcy.SetOutput("NumericPrecision", "" + column.R);
+                Context.SetOutput("NumericPrecision", "" + column.R);
             }
 
             // A column without a description gets the generic dynamic-field text, passed through
@@ -827,81 +827,81 @@ namespace ceo190K {
                 column.dge = Describe("This field is dynamic and maps to the OData column with the same name.");
             }
 
-            dcy.SetOutput("Description", column.dge);
-            dcy.SetOutput("References", column.dgg);
+            Context.SetOutput("Description", column.dge);
+            Context.SetOutput("References", column.dgg);
 
             string columnTable = ODataRequestBuilder.bL(column.I);
-            dcy.SetOutput("TableName", columnTable);
-            dcy.SetOutput("required", column.H ? "true" : "false");
+            Context.SetOutput("TableName", columnTable);
+            Context.SetOutput("required", column.H ? "true" : "false");
 
             // Entity name and schema namespace are written only when the source table changes from
             // the previous column. lastEntityName lives on the instance, so this carries across
             // calls.
             if (!lastEntityName.Equals(column.q)) {
-                dcy.SetOutput("other:entityname", column.v);
-                dcy.SetOutput("other:schemanamespace", column.j);
+                Context.SetOutput("other:entityname", column.v);
+                Context.SetOutput("other:schemanamespace", column.j);
                 lastEntityName = column.q;
             }
 
-            dcy.SetOutput("other:internalcolumnname", column.f);
-            dcy.SetOutput("other:internaldatatype", column.h);
+            Context.SetOutput("other:internalcolumnname", column.f);
+            Context.SetOutput("other:internaldatatype", column.h);
             if (column.i) {
-                dcy.SetOutput("other:internalkey", "true");
+                Context.SetOutput("other:internalkey", "true");
             }
 
             if (column.b) {
-                dcy.SetOutput("other:isnavigation", "true");
+                Context.SetOutput("other:isnavigation", "true");
             }
 
             if (!AL.IsNullOrEmpty(column.P)) {
-                dcy.SetOutput("other:navigationentityset", column.P);
+                Context.SetOutput("other:navigationentityset", column.P);
             }
 
             // A navigation target that is exposed as a table is named as the child table. One that
             // has a set but is not exposed is marked NOTEXPOSED.
             if (!AL.IsNullOrEmpty(column.X)) {
-                dcy.SetOutput("other:navgationreftable", column.X);
-                dcy.SetOutput("other:childtable", column.X);
+                Context.SetOutput("other:navgationreftable", column.X);
+                Context.SetOutput("other:childtable", column.X);
             } else if (!AL.IsNullOrEmpty(column.P)) {
-                dcy.SetOutput("other:childtable", "NOTEXPOSED");
+                Context.SetOutput("other:childtable", "NOTEXPOSED");
             }
 
             // The collection flag is written unless it is exactly "false", which includes lists
             // such as "false,true".
             if (!AL.EqualsIgnoreCase(column.M, "false")) {
-                dcy.SetOutput("other:naviscollection", column.M);
+                Context.SetOutput("other:naviscollection", column.M);
             }
 
             if (column.S) {
-                dcy.SetOutput("other:isenumeration", "true");
+                Context.SetOutput("other:isenumeration", "true");
             }
 
             if (column.dgj) {
-                dcy.SetOutput("other:iscollection", "true");
+                Context.SetOutput("other:iscollection", "true");
             }
 
             if (column.dgk) {
-                dcy.SetOutput("ispseudocolumn", "true");
+                Context.SetOutput("ispseudocolumn", "true");
             }
 
             if (column.dgl) {
-                dcy.SetOutput("other:reflectvalue", "true");
+                Context.SetOutput("other:reflectvalue", "true");
             }
 
             if (!AL.IsNullOrEmpty(column.G)) {
-                dcy.SetOutput("other:parententityset", column.G);
+                Context.SetOutput("other:parententityset", column.G);
             }
 
             if (!AL.IsNullOrEmpty(column.O)) {
-                dcy.SetOutput("other:navproperty", column.O);
+                Context.SetOutput("other:navproperty", column.O);
             }
 
-            dcy.Publish();
+            Context.Publish();
         }
 
         private string Describe(string description) {
             // Descriptions are left null unless NullDescriptions is set to false.
-            return ddd.BoolProperty("NullDescriptions", true) ? null : description;
+            return Connection.BoolProperty("NullDescriptions", true) ? null : description;
         }
 
         public string Describe() {

@@ -4,57 +4,57 @@ using EvdeFen.Sql;
 namespace ceo190K {
     internal class ODataQueryHandler : ODataRequestBuilder, IOperation, IItemSink {
         public void Run(OperationContext h) {
-            L(h);
+            Initialize(h);
             T(h);
         }
         public void T(OperationContext h) {
             if (ddq == null)
                 ddq = new ODataQueryTranslator();
-            if (AL.IsNullOrEmpty(X))
-                X = w.GetAttribute("url");
-            dea = ddd.BoolProperty("SupportsFormulas", dea);
-            ddq.PF(ddd.BoolProperty("UseGMT", false));
-            ddq.PQ(ddd.BoolProperty("convertdatetimetogmt", false) || ddd.BoolProperty("ConvertToGMT", false));
-            ddq.L(f());
-            ddq.E(I());
-            ddq.G(base.Q());
-            ddq.PP(ddg);
+            if (AL.IsNullOrEmpty(ServiceUrl))
+                ServiceUrl = Input.GetAttribute("url");
+            dea = Connection.BoolProperty("SupportsFormulas", dea);
+            ddq.PF(Connection.BoolProperty("UseGMT", false));
+            ddq.PQ(Connection.BoolProperty("convertdatetimetogmt", false) || Connection.BoolProperty("ConvertToGMT", false));
+            ddq.L(DateFormat());
+            ddq.E(DateTimeFormat());
+            ddq.G(base.DateTimeOffsetFormat());
+            ddq.PP(ServerTimeZone);
             ddq.Pc(dea);
-            ddq.Pm(ddj);
-            ddq.Pd(ddd.BoolProperty("SupportsGetOnPKFilter", true));
+            ddq.Pm(SendWholeNavigationCriteria);
+            ddq.Pd(Connection.BoolProperty("SupportsGetOnPKFilter", true));
             if (!ddx)
-                ddx = ddd.BoolProperty("UseClientSidePaging", false);
+                ddx = Connection.BoolProperty("UseClientSidePaging", false);
             bool isNavigation = false;
             parser = (SqlParser)h.GetObject("query");
             TableInfo table = QueryHelpers.FindTable(h, parser.GetSelect().GetTableName(), true);
             String entitySet = null;
             if (AL.IsNullOrEmpty(ddt))
-                w.SetAttribute("entityset", entitySet = table.GetTableName());
+                Input.SetAttribute("entityset", entitySet = table.GetTableName());
             else
-                w.SetAttribute("entityset", entitySet = ddt);
+                Input.SetAttribute("entityset", entitySet = ddt);
             ColumnInfo[] columns = QueryHelpers.GetColumns(h, parser.GetSelect().GetTable().GetCatalog(), parser.GetSelect().GetTable().GetSchema(), parser.GetSelect().GetTableName());
             if (AL.EqualsIgnoreCase(table.GetExtraInfo("other:TableKind"), "navigation_set") || AL.EqualsIgnoreCase(table.GetExtraInfo("other:TableKind"), "navigation_single")) {
                 isNavigation = true;
-                dda = false;
+                UseIdUrl = false;
             }
-            ddq.N(ddd.GetConnectionProperty("CollectionFilterMode"));
+            ddq.N(Connection.GetConnectionProperty("CollectionFilterMode"));
             ddq.Y(QueryHelpers.GetTableColumns(h, parser.GetSelect().GetTable().GetCatalog(), parser.GetSelect().GetTable().GetSchema(), parser.GetSelect().GetTableName()));
-            ddq.j(W() + "");
-            ddq.m(ODataDefaults.K(ddd, X));
-            ddq.B(ODataDefaults.G(ddd, X));
-            w.SetAttribute("useidurl", "" + dda);
+            ddq.j(ODataVersionNumber() + "");
+            ddq.m(ODataDefaults.K(Connection, ServiceUrl));
+            ddq.B(ODataDefaults.G(Connection, ServiceUrl));
+            Input.SetAttribute("useidurl", "" + UseIdUrl);
             string kind = "Collection";
             bool parentIsSingle = false;
             if (!isNavigation) {
                 kind = AL.IsNullOrEmpty(table.GetExtraInfo("other:TableKind")) || "EntitySet".Equals(table.GetExtraInfo("other:TableKind")) ? "EntitySet" : "Singleton";
-                w.SetAttribute("parentType", kind);
+                Input.SetAttribute("parentType", kind);
             }
             bool hasUrl = false;
             bool parentFiltered = false;
-            w.SetAttribute("urltype", "search");
-            if (!AL.IsNullOrEmpty(h.GetInput("id")) && dda) {
-                w.SetAttribute("url", h.GetInput("id"));
-                w.SetAttribute("urltype", "id");
+            Input.SetAttribute("urltype", "search");
+            if (!AL.IsNullOrEmpty(h.GetInput("id")) && UseIdUrl) {
+                Input.SetAttribute("url", h.GetInput("id"));
+                Input.SetAttribute("urltype", "id");
                 hasUrl = true;
                 ddx = false;
                 ddu = false;
@@ -65,17 +65,17 @@ namespace ceo190K {
                     ddq.Pj(true);
                     ddq.PO(table.GetExtraInfo("other:TableKind"));
                     kind = "navigation_set".Equals(table.GetExtraInfo("other:TableKind")) ? "Collection" : "Entity";
-                    w.SetAttribute("navigationType", kind);
+                    Input.SetAttribute("navigationType", kind);
                     parentIsSingle = AL.ParseBool(table.GetExtraInfo("other:ParentIsSingle"), false);
                     if (!parentIsSingle)
-                        w.SetAttribute("parentType", "EntitySet");
+                        Input.SetAttribute("parentType", "EntitySet");
                     else
-                        w.SetAttribute("parentType", kind.Equals("Collection") ? "EntitySet" : "Singleton");
-                    hasUrl = parentFiltered = ApplyParentFilter(h, w, table, columns, parser.GetSelect());
+                        Input.SetAttribute("parentType", kind.Equals("Collection") ? "EntitySet" : "Singleton");
+                    hasUrl = parentFiltered = ApplyParentFilter(h, Input, table, columns, parser.GetSelect());
                     if (!parentFiltered && !parentIsSingle) {
                         String tableHref = table.GetExtraInfo("other:TableHref");
                         ddq.PY(StringHelpers.Substring(tableHref, tableHref.LastIndexOf('/') + 1));
-                        SetParentIds(columns, w);
+                        SetParentIds(columns, Input);
                     }
                 }
             }
@@ -95,13 +95,13 @@ namespace ceo190K {
                 ddx = false;
             }
             ddq.Q(parser.GetSelect());
-            MapColumns(w, columns, isNavigation);
-            String idUrl = ddq.o(X, entitySet, table.GetExtraInfo("other:TableHref"));
+            MapColumns(Input, columns, isNavigation);
+            String idUrl = ddq.o(ServiceUrl, entitySet, table.GetExtraInfo("other:TableHref"));
             String countMode = ddq.V();
             // A count-only request turns off select, order, top and skip. idUrl is blanked only
             // when it is non-empty, so a count is never sent to a single-entity URL.
             if (AL.EqualsIgnoreCase(countMode, "CountOnly")) {
-                base.q = false;
+                base.IncludeSelect = false;
                 ddu = false;
                 l = false;
                 U = false;
@@ -118,9 +118,9 @@ namespace ceo190K {
             String apply = ddq.N();
             // The key URL is used only for a plain search with no aggregation, no preset url in
             // ddr, filtering still on and a non-empty idUrl from the key lookup.
-            bool useIdUrl = AL.IsNullOrEmpty(apply) && s && !AL.IsNullOrEmpty(idUrl) && AL.IsNullOrEmpty(ddr) && "search".Equals(w.GetAttribute("urltype"));
+            bool useIdUrl = AL.IsNullOrEmpty(apply) && s && !AL.IsNullOrEmpty(idUrl) && AL.IsNullOrEmpty(ddr) && "search".Equals(Input.GetAttribute("urltype"));
             if (ddx && !useIdUrl) {
-                pageSize = ddd.G("PageSize", 1000);
+                pageSize = Connection.G("PageSize", 1000);
                 deb = 0;
                 if (pageProvider is OffsetPageProvider) {
                     usesPageProvider = true;
@@ -143,18 +143,18 @@ namespace ceo190K {
                 }
             }
             if (!AL.IsNullOrEmpty(h.GetInput("directurl"))) {
-                w.SetAttribute("directurl", h.GetInput("directurl"));
-                w.SetAttribute("url", h.GetInput("directurl"));
-                w.SetAttribute("urltype", "direct");
+                Input.SetAttribute("directurl", h.GetInput("directurl"));
+                Input.SetAttribute("url", h.GetInput("directurl"));
+                Input.SetAttribute("urltype", "direct");
                 if (!AL.IsNullOrEmpty(h.GetInput("urltype")))
-                    w.SetAttribute("urltype", h.GetInput("urltype"));
+                    Input.SetAttribute("urltype", h.GetInput("urltype"));
                 hasUrl = true;
             }
             if (!AL.IsNullOrEmpty(h.GetInput("rows@next")) && !(pageProvider is OffsetPageProvider)) {
                 String nextRows = h.GetInput("rows@next");
                 pageIndex = 0;
                 if (limit > 0)
-                    dcz = true;
+                    PageCut = true;
                 // A token such as "2|url" carries a page index before the first pipe. Tokens that
                 // start with rabbithole= or cdataoffset= keep their pipes, because there the pipe
                 // separates parts of the token itself.
@@ -173,7 +173,7 @@ namespace ceo190K {
             // from it increments it, so tokens run deb+1, deb+2 and so on.
             nextOffset = deb + 1;
             SimpleList<ColumnInfo> keyColumns = new SimpleList<ColumnInfo>();
-            if (!dda) {
+            if (!UseIdUrl) {
                 TextBuilder keyNames = new TextBuilder();
                 TextBuilder keyTypes = new TextBuilder();
                 foreach (ColumnInfo column in columns) {
@@ -188,30 +188,30 @@ namespace ceo190K {
                         keyColumns.Add(column);
                     }
                 }
-                w.SetAttribute("useidurl", "false");
-                w.SetAttribute("keynames", keyNames.ToString());
-                w.SetAttribute("keytypes", keyTypes.ToString());
+                Input.SetAttribute("useidurl", "false");
+                Input.SetAttribute("keynames", keyNames.ToString());
+                Input.SetAttribute("keytypes", keyTypes.ToString());
             }
-            if (AL.IsNullOrEmpty(w.GetAttribute("directurl"))) {
+            if (AL.IsNullOrEmpty(Input.GetAttribute("directurl"))) {
                 String select = ddq.D();
                 if (limit > 0) {
                     if (U) {
                         // When ddv is positive and smaller than the limit, it caps the page. For
-                        // example limit 5000 with ddv 1000 sends top=1000, and dcz marks that more
+                        // example limit 5000 with ddv 1000 sends top=1000, and PageCut marks that more
                         // pages may follow.
-                        w.SetAttribute("top", ("" + (limit > ddv && ddv > 0 ? ddv : limit)));
-                        dcz = true;
+                        Input.SetAttribute("top", ("" + (limit > ddv && ddv > 0 ? ddv : limit)));
+                        PageCut = true;
                     }
                 }
                 // The server page size replaces any top value set above when client paging is
                 // active.
                 if (pageSize > -1 && U)
-                    w.SetAttribute("top", ("" + pageSize));
+                    Input.SetAttribute("top", ("" + pageSize));
                 if (deb > -1 && l)
-                    w.SetAttribute("skip", ("" + deb));
+                    Input.SetAttribute("skip", ("" + deb));
                 else {
                     if (l)
-                        w.SetAttribute("skip", (parser.GetSelect().GetOffset() <= -1 ? "" : parser.GetSelect().GetOffset() + ""));
+                        Input.SetAttribute("skip", (parser.GetSelect().GetOffset() <= -1 ? "" : parser.GetSelect().GetOffset() + ""));
                 }
                 // Key columns are appended to an explicit select list so that each row can still
                 // be identified. The check is a substring match, so a key whose name is contained
@@ -234,54 +234,54 @@ namespace ceo190K {
                 // With $apply, select and filter are cleared because the aggregation defines the
                 // shape. The orderby below is still sent.
                 if (!AL.IsNullOrEmpty(apply)) {
-                    base.q = false;
+                    base.IncludeSelect = false;
                     s = false;
                 }
                 if (useIdUrl) {
-                    w.SetAttribute("urltype", "id");
-                    w.SetAttribute("url", idUrl);
+                    Input.SetAttribute("urltype", "id");
+                    Input.SetAttribute("url", idUrl);
                     s = false;
                     // A key URL returns a single entity, so top and skip are removed and client
                     // paging is turned off.
                     if (ddx) {
-                        w.nP("top");
-                        w.nP("skip");
+                        Input.nP("top");
+                        Input.nP("skip");
                         ddx = false;
                     }
                 }
-                w.SetAttribute("select", (base.q ? select : ""));
-                w.SetAttribute("filter", (s ? ddq.Q() : ""));
-                w.SetAttribute("apply", apply);
-                w.SetAttribute("orderby", ((ddu || !AL.IsNullOrEmpty(apply)) ? ddq.m() : ""));
+                Input.SetAttribute("select", (base.IncludeSelect ? select : ""));
+                Input.SetAttribute("filter", (s ? ddq.Q() : ""));
+                Input.SetAttribute("apply", apply);
+                Input.SetAttribute("orderby", ((ddu || !AL.IsNullOrEmpty(apply)) ? ddq.m() : ""));
                 if (countMode.Equals("CountOnly"))
                     ddx = false;
-                w.SetAttribute("count", countMode);
+                Input.SetAttribute("count", countMode);
             }
             if (!AL.IsNullOrEmpty(h.GetInput("QueryOptions")))
-                w.SetAttribute("customqueryoptions", h.GetInput("QueryOptions"));
+                Input.SetAttribute("customqueryoptions", h.GetInput("QueryOptions"));
             if (!hasUrl && !AL.IsNullOrEmpty(v)) {
-                w.SetAttribute("tablehref", v);
-                w.SetAttribute("url", ddr);
-                w.SetAttribute("urltype", dds);
+                Input.SetAttribute("tablehref", v);
+                Input.SetAttribute("url", ddr);
+                Input.SetAttribute("urltype", dds);
             } else {
                 String tableHref = table.GetExtraInfo("other:TableHref");
                 if (!isNavigation) {
-                    w.SetAttribute("kind", table.GetExtraInfo("other:TableKind"));
+                    Input.SetAttribute("kind", table.GetExtraInfo("other:TableKind"));
                 } else {
-                    if (AL.IsNullOrEmpty(w.GetAttribute("apply"))) {
-                        w.SetAttribute("kind", AL.EqualsIgnoreCase(table.GetExtraInfo("other:TableKind"), "navigation_set") ? "EntitySet" : "Singleton");
+                    if (AL.IsNullOrEmpty(Input.GetAttribute("apply"))) {
+                        Input.SetAttribute("kind", AL.EqualsIgnoreCase(table.GetExtraInfo("other:TableKind"), "navigation_set") ? "EntitySet" : "Singleton");
                         if (!parentIsSingle) {
                             if (!parentFiltered) {
-                                w.SetAttribute("expand", ddq.I());
+                                Input.SetAttribute("expand", ddq.I());
                                 // The related set is pushed as the navigation target when there is
                                 // no URL yet or the URL already uses $expand. The parent href, the
                                 // text before the last '/', becomes the table href.
-                                if (!hasUrl || w.GetAttribute("url").Contains("$expand=")) {
+                                if (!hasUrl || Input.GetAttribute("url").Contains("$expand=")) {
                                     ddy = StringHelpers.Substring(tableHref, tableHref.LastIndexOf('/') + 1);
-                                    w.SetAttribute("pushonnavigation", ddy);
+                                    Input.SetAttribute("pushonnavigation", ddy);
                                 }
                             } else
-                                w.SetAttribute("parentType", "navigation_set".Equals(table.GetExtraInfo("other:TableKind")) ? "EntitySet" : "Singleton");
+                                Input.SetAttribute("parentType", "navigation_set".Equals(table.GetExtraInfo("other:TableKind")) ? "EntitySet" : "Singleton");
                             tableHref = StringHelpers.Substring(tableHref, 0, tableHref.LastIndexOf('/'));
                         }
                     } else if (!AL.IsNullOrEmpty(tableHref)) {
@@ -292,27 +292,27 @@ namespace ceo190K {
                 if (AL.IsNullOrEmpty(tableHref)) {
                     tableHref = h.GetInput("tablehref");
                     if (AL.IsNullOrEmpty(tableHref))
-                        tableHref = X + AL.EscapeUrl(parser.GetSelect().GetTableName());
+                        tableHref = ServiceUrl + AL.EscapeUrl(parser.GetSelect().GetTableName());
                 }
                 if (!parentFiltered) {
-                    if (w.GetAttribute("urltype").Equals("search")) {
-                        w.SetAttribute("url", tableHref);
-                        w.SetAttribute("urltype", "entityhref");
-                        w.SetAttribute("tablename", parser.GetSelect().GetTableName());
+                    if (Input.GetAttribute("urltype").Equals("search")) {
+                        Input.SetAttribute("url", tableHref);
+                        Input.SetAttribute("urltype", "entityhref");
+                        Input.SetAttribute("tablename", parser.GetSelect().GetTableName());
                     }
-                    w.SetAttribute("tablehref", tableHref);
+                    Input.SetAttribute("tablehref", tableHref);
                 }
             }
             m(table);
             if (!AL.IsNullOrEmpty(Q))
-                w.SetAttribute("parenttype", Q);
-            S(w);
-            T(w, table);
+                Input.SetAttribute("parenttype", Q);
+            SetODataVersion(Input);
+            SetFormat(Input, table);
             CollectReflectValues(columns, "other:reflectvalue", h, parser.GetSelect().GetCriteria(), j);
             columnMap = o(columns, isNavigation);
-            w.SetAttribute("useidurl", "" + dda);
+            Input.SetAttribute("useidurl", "" + UseIdUrl);
             m();
-            h.Run(new ODataGetOperation(), w, this);
+            h.Run(new ODataGetOperation(), Input, this);
             ProcessResult(lastResult, true);
             // A meta:keeppaging value on the first result makes the provider receive the resolved
             // next link. Relative links are resolved against X, and "cdataoffset" becomes
@@ -321,11 +321,11 @@ namespace ceo190K {
             if (keepPaging) {
                 if (!AL.IsNullOrEmpty(nextPage) && !nextPage.StartsWith("http")) {
                     if (nextPage.StartsWith("rabbithole=")) {
-                        nextPage = ResolveRabbitHole(X, nextPage);
+                        nextPage = ResolveRabbitHole(ServiceUrl, nextPage);
                     } else if (nextPage.Equals("cdataoffset")) {
                         nextPage = "" + pageSize + "|cdataoffset=" + (deb + pageSize);
                     } else {
-                        nextPage = ResolveUrl(X, nextPage);
+                        nextPage = ResolveUrl(ServiceUrl, nextPage);
                     }
                 }
                 if (pageProvider is OffsetPageProvider) {
@@ -357,7 +357,7 @@ namespace ceo190K {
                 String url = SetDirectUrl(nextPage);
                 nextPage = "";
                 if (!AL.IsNullOrEmpty(rabbitHole) && !url.Contains("$expand")) {
-                    dcy.Run(new ODataGetOperation(), w, this);
+                    Context.Run(new ODataGetOperation(), Input, this);
                     if (AL.IsNullOrEmpty(nextPage))
                         nextPage = rabbitHole;
                 }
@@ -378,14 +378,14 @@ namespace ceo190K {
                     url = StringHelpers.Substring(url, 11);
             }
             if (!url.Contains("$expand=")) {
-                w.nP("pushonnavigation");
-                w.nP("parentType");
-                w.nP("navigationType");
+                Input.nP("pushonnavigation");
+                Input.nP("parentType");
+                Input.nP("navigationType");
                 ddy = "";
             }
-            w.SetAttribute("url", url);
-            w.SetAttribute("directurl", url);
-            w.SetAttribute("urltype", "direct");
+            Input.SetAttribute("url", url);
+            Input.SetAttribute("directurl", url);
+            Input.SetAttribute("urltype", "direct");
             return url;
         }
         private static void MapColumns(OperationItem parameters, ColumnInfo[] columns, bool isNavigation) {
@@ -419,7 +419,7 @@ namespace ceo190K {
         }
         /// <summary>
         /// Returns true only when the parent filter could not be resolved directly and base.l built
-        /// a parent URL. dda is cleared for that call and restored only on success, so on failure
+        /// a parent URL. UseIdUrl is cleared for that call and restored only on success, so on failure
         /// it stays false.
         /// </summary>
         private bool ApplyParentFilter(OperationContext query, OperationItem parameters, TableInfo table, ColumnInfo[] columns, SqlQueryStatement statement) {
@@ -436,18 +436,18 @@ namespace ceo190K {
                 parentName = StringHelpers.Substring(tableHref, 0, tableHref.LastIndexOf('/'));
                 parentName = StringHelpers.Substring(parentName, parentName.LastIndexOf('/') + 1);
             }
-            bool resolved = ODataRequestBuilder.N(columns, ddd, filters, statement, AL.ParseBool(table.GetExtraInfo("other:ParentIsSingle"), false));
+            bool resolved = ODataRequestBuilder.N(columns, Connection, filters, statement, AL.ParseBool(table.GetExtraInfo("other:ParentIsSingle"), false));
             if (!resolved) {
-                bool useIdUrl = dda;
-                dda = false;
-                String url = base.l(filters, QueryHelpers.FindTable(query, parentName, false), W(), false, query.Input(), "");
+                bool useIdUrl = UseIdUrl;
+                UseIdUrl = false;
+                String url = base.l(filters, QueryHelpers.FindTable(query, parentName, false), ODataVersionNumber(), false, query.Input(), "");
                 if (!AL.IsNullOrEmpty(url)) {
                     CollectParentKeys(columns, this.j, query.Input());
-                    dda = useIdUrl;
-                    w.SetAttribute("url", url);
-                    w.SetAttribute("tablehref", url);
-                    w.SetAttribute("entityset", entitySet);
-                    w.SetAttribute("urltype", "search");
+                    UseIdUrl = useIdUrl;
+                    Input.SetAttribute("url", url);
+                    Input.SetAttribute("tablehref", url);
+                    Input.SetAttribute("entityset", entitySet);
+                    Input.SetAttribute("urltype", "search");
                     return true;
                 } else
                     return false;
@@ -486,8 +486,8 @@ namespace ceo190K {
             }
         }
         protected internal virtual void m(TableInfo h) {
-            if (!AL.IsNullOrEmpty(ddg)) {
-                TableColumns columns = QueryHelpers.GetTableColumns(dcy, h.GetCatalogName(), h.GetSchemaName(), h.GetTableName());
+            if (!AL.IsNullOrEmpty(ServerTimeZone)) {
+                TableColumns columns = QueryHelpers.GetTableColumns(Context, h.GetCatalogName(), h.GetSchemaName(), h.GetTableName());
                 for (int index = 0; index < columns.B(); index++) {
                     ColumnInfo column = columns.N(index);
                     if (column.GetDataType() == 6 && "Edm.DateTime".Equals(column.GetExtraInfo("other:internaldatatype")))
@@ -527,7 +527,7 @@ namespace ceo190K {
                 if ((AL.IsNullOrEmpty(nextPage) || !AL.IsNullOrEmpty(rabbitHole)) && result.ne()) {
                     ObjectList rows = (ObjectList)result.nt();
                     if (ddw)
-                        nextPage = ODataRequestBuilder.L(result, w);
+                        nextPage = ODataRequestBuilder.L(result, Input);
                     else {
                         if (result.nc().ContainsKey("meta:nextpage")) {
                             String link = result.GetAttribute("meta:nextpage");
@@ -544,9 +544,9 @@ namespace ceo190K {
                     }
                     if (!AL.IsNullOrEmpty(nextPage) && !nextPage.StartsWith("http")) {
                         if (nextPage.StartsWith("rabbithole=")) {
-                            nextPage = ResolveRabbitHole(X, nextPage);
+                            nextPage = ResolveRabbitHole(ServiceUrl, nextPage);
                         } else {
-                            nextPage = ResolveUrl(X, nextPage);
+                            nextPage = ResolveUrl(ServiceUrl, nextPage);
                         }
                     }
                     currentPage = nextPage;

@@ -3,12 +3,12 @@ namespace ceo190K {
 	using EvdeFen.Sql;
 	internal class ODataRemoveAssociationOperation : ODataRequestBuilder, IOperation, IItemSink {
 		public void Run(OperationContext context) {
-			this.L(context);
+			this.Initialize(context);
 			this.A(context);
 		}
 		public void A(OperationContext context) {
-			string fromTable = dcy.GetInput("fromtable");
-			ColumnInfo[] columns = QueryHelpers.GetColumns((IDataConnection)ddd, fromTable);
+			string fromTable = Context.GetInput("fromtable");
+			ColumnInfo[] columns = QueryHelpers.GetColumns((IDataConnection)Connection, fromTable);
 			string fromKeyType = "";
 			string toKeyType = "";
 			string refTable = "";
@@ -37,16 +37,16 @@ namespace ceo190K {
 				throw new OperationException("500", "Unable to remove an association on [" + navProperty + "]. Could not identify a matching EntitySet to reference the existing entity from.");
 			}
 
-			check = !AL.IsNullOrEmpty(X);
+			check = !AL.IsNullOrEmpty(ServiceUrl);
 			if (!check) {
-				X = w.GetAttribute("url");
+				ServiceUrl = Input.GetAttribute("url");
 			}
 
-			refSetUrl = ODataRequestBuilder.A(X, refTable, context, dfp);
-			fromSetUrl = ODataRequestBuilder.A(X, fromTable, context, dfp);
+			refSetUrl = ODataRequestBuilder.A(ServiceUrl, refTable, context, dfp);
+			fromSetUrl = ODataRequestBuilder.A(ServiceUrl, fromTable, context, dfp);
 			check = AL.IsNullOrEmpty(refTable);
 			if (!check) {
-				columns = QueryHelpers.GetColumns((IDataConnection)ddd, refTable);
+				columns = QueryHelpers.GetColumns((IDataConnection)Connection, refTable);
 				for (int index = 0; index < columns.Length; index++) {
 					check = !columns[index].GetIsKey();
 					if (!check) {
@@ -56,36 +56,36 @@ namespace ceo190K {
 				}
 			}
 
-			convertToGmt = ddd.BoolProperty("convertdatetimetogmt", false) ? ddd.BoolProperty("convertdatetimetogmt", false) : ddd.BoolProperty("ConvertToGMT", false);
-			version = W();
-			w.SetAttribute("odataversion", W().ToString().Replace(',', '.'));
-			T(w, QueryHelpers.FindTable(context, fromTable, false));
-			w.SetAttribute("sourceid", fromSetUrl + "(" + ODataLiterals.H(fromKeyType, context.GetInput("fromid"), version, "", convertToGmt, f(), I(), this.Q(), "", true) + ")/");
-			w.SetAttribute("destinationentityset", navProperty);
+			convertToGmt = Connection.BoolProperty("convertdatetimetogmt", false) ? Connection.BoolProperty("convertdatetimetogmt", false) : Connection.BoolProperty("ConvertToGMT", false);
+			version = ODataVersionNumber();
+			Input.SetAttribute("odataversion", ODataVersionNumber().ToString().Replace(',', '.'));
+			SetFormat(Input, QueryHelpers.FindTable(context, fromTable, false));
+			Input.SetAttribute("sourceid", fromSetUrl + "(" + ODataLiterals.H(fromKeyType, context.GetInput("fromid"), version, "", convertToGmt, DateFormat(), DateTimeFormat(), this.DateTimeOffsetFormat(), "", true) + ")/");
+			Input.SetAttribute("destinationentityset", navProperty);
 			check = !isCollection || !(version < 4d);
 			if (!check) {
-				w.SetAttribute("destinationid", navProperty + "(" + ODataLiterals.H(toKeyType, context.GetInput("toid"), version, "", convertToGmt, f(), I(), this.Q(), "", true) + ")");
+				Input.SetAttribute("destinationid", navProperty + "(" + ODataLiterals.H(toKeyType, context.GetInput("toid"), version, "", convertToGmt, DateFormat(), DateTimeFormat(), this.DateTimeOffsetFormat(), "", true) + ")");
 			}
 			else {
 				check = !isCollection || !(version >= 4d);
 				if (!check) {
-					w.SetAttribute("destinationid", refSetUrl + "(" + ODataLiterals.H(toKeyType, context.GetInput("toid"), version, "", convertToGmt, f(), I(), this.Q(), "", true) + ")/");
+					Input.SetAttribute("destinationid", refSetUrl + "(" + ODataLiterals.H(toKeyType, context.GetInput("toid"), version, "", convertToGmt, DateFormat(), DateTimeFormat(), this.DateTimeOffsetFormat(), "", true) + ")/");
 				}
 				else {
 					check = isCollection || !(version <= 3d);
 					if (!check) {
-						w.SetAttribute("destinationid", navProperty);
+						Input.SetAttribute("destinationid", navProperty);
 					}
 				}
 			}
 
-			context.Run((IOperation)new ODataDeleteLinkOperation(), w, (IItemSink)this);
+			context.Run((IOperation)new ODataDeleteLinkOperation(), Input, (IItemSink)this);
 		}
 		public string Describe() {
 			return "";
 		}
 		public void Receive(OperationItem response) {
-			dcy.Publish();
+			Context.Publish();
 		}
 		protected internal bool dfp = false;
 	}

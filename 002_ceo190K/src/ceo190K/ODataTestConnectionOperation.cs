@@ -1,20 +1,20 @@
 namespace ceo190K {
 	internal class ODataTestConnectionOperation : ODataRequestBuilder, IOperation, IItemSink {
 		public void Run(OperationContext context) {
-			this.L(context);
+			this.Initialize(context);
 			K(context);
 		}
 		public void K(OperationContext context) {
-			bool allowResourceUrl = ddd.BoolProperty("AllowResourceUrl", false);
-			w.SetAttribute("allowresourceurl", allowResourceUrl.ToString());
-			w.SetAttribute("addHeadersToOutput", "true");
-			bool check = !ddl || !AL.IsNullOrEmpty(ddd.GetConnectionProperty("_sapcsrftoken"));
+			bool allowResourceUrl = Connection.BoolProperty("AllowResourceUrl", false);
+			Input.SetAttribute("allowresourceurl", allowResourceUrl.ToString());
+			Input.SetAttribute("addHeadersToOutput", "true");
+			bool check = !UseCsrfToken || !AL.IsNullOrEmpty(Connection.GetConnectionProperty("_sapcsrftoken"));
 			if (!check) {
-				w.AddIndexed("header:name", "X-CSRF-Token");
-				w.AddIndexed("header:value", "Fetch");
+				Input.AddIndexed("header:name", "X-CSRF-Token");
+				Input.AddIndexed("header:value", "Fetch");
 			}
 
-			context.Run((IOperation)new ODataServiceDocumentOperation(), w, (IItemSink)this);
+			context.Run((IOperation)new ODataServiceDocumentOperation(), Input, (IItemSink)this);
 			check = m;
 			if (!check) {
 				throw ODataErrors.V("Test Connection", "Unrecognized response from the server.", new object[0]);
@@ -35,7 +35,7 @@ namespace ceo190K {
 			}
 
 			m = true;
-			ODataRequestBuilder.S(ddl, ddd, response);
+			ODataRequestBuilder.S(UseCsrfToken, Connection, response);
 		}
 		protected internal bool m = false;
 	}
