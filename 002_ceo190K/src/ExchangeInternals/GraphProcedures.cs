@@ -60,8 +60,8 @@ namespace ceo190K {
 			Input.SetAttribute("odataversion", "4.0");
 			Properties(query);
 			ODataService service = new ODataService(new OperationContext(Input, this));
-			service.yf("4.0");
-			service.yG("JSON");
+			service.SetODataVersion("4.0");
+			service.SetFormat("JSON");
 			Send(service);
 		}
 
@@ -111,7 +111,7 @@ namespace ceo190K {
 			}
 			Input.SetAttribute("url", url);
 			Input.SetAttribute("entityset", entitySet);
-			service.D("POST");
+			service.Insert("POST");
 		}
 	}
 
@@ -125,7 +125,7 @@ namespace ceo190K {
 	internal class GraphDeleteProcedure : GraphWriteProcedure {
 		protected override void Send(ODataService service) {
 			Input.SetAttribute("id", t.B());
-			service.W("DELETE");
+			service.Delete("DELETE");
 			Context.SetOutput("@affectedrows", "1");
 			Context.Publish();
 		}

@@ -126,7 +126,7 @@ namespace ceo190K {
 		public void Run(OperationContext context) {
 			this.C = new ODataService(context);
 			this.H(context);
-			this.C.m(context.GetInput("url"), AL.DefaultIfEmpty(context.GetInput("urltype"), "direct"), context.GetInput("method"));
+			this.C.Get(context.GetInput("url"), AL.DefaultIfEmpty(context.GetInput("urltype"), "direct"), context.GetInput("method"));
 		}
 
 		public string Describe() {

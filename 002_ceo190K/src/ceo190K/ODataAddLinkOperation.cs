@@ -4,7 +4,7 @@ namespace ceo190K {
 		public void Run(OperationContext context) {
 			this.C = new ODataService(context);
 			this.H(context);
-			this.C.f(context.GetInput("sourceid"), context.GetInput("destinationid"), context.GetInput("destinationentityset"));
+			this.C.AddLink(context.GetInput("sourceid"), context.GetInput("destinationid"), context.GetInput("destinationentityset"));
 		}
 		public string Describe() {
 			return "";

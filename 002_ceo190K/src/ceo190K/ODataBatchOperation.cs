@@ -4,7 +4,7 @@ namespace ceo190K {
 		public void Run(OperationContext context) {
 			this.C = new ODataService(context);
 			this.H(context);
-			this.C.S();
+			this.C.Batch();
 		}
 		public string Describe() {
 			return "";

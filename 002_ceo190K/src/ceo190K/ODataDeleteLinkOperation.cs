@@ -4,7 +4,7 @@ namespace ceo190K {
 		public void Run(OperationContext context) {
 			this.C = new ODataService(context);
 			this.H(context);
-			this.C.m(context.GetInput("sourceid"), context.GetInput("destinationid"));
+			this.C.DeleteLink(context.GetInput("sourceid"), context.GetInput("destinationid"));
 		}
 		public string Describe() {
 			return "";

@@ -4,7 +4,7 @@ namespace ceo190K {
 		public void Run(OperationContext context) {
 			this.C = new ODataService(context);
 			this.H(context);
-			this.C.B(context.GetInput("sourceid"), context.GetInput("destinationentityset"));
+			this.C.GetLinks(context.GetInput("sourceid"), context.GetInput("destinationentityset"));
 		}
 		public string Describe() {
 			return "";

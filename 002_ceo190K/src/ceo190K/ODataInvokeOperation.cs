@@ -4,7 +4,7 @@ namespace ceo190K {
 		public void Run(OperationContext context) {
 			this.C = new ODataService(context);
 			this.H(context);
-			this.C.f(context.GetInput("url"));
+			this.C.Invoke(context.GetInput("url"));
 		}
 		public string Describe() {
 			return "";

@@ -4,10 +4,10 @@ namespace ceo190K {
 		public void Run(OperationContext context) {
 			this.C = new ODataService(context);
 			this.H(context);
-			this.C.L(true);
+			this.C.LoadMetadata(true);
 		}
 		public EdmModel m() {
-			return this.C != null ? this.C.gX() : null;
+			return this.C != null ? this.C.Metadata() : null;
 		}
 		public string Describe() {
 			return "";

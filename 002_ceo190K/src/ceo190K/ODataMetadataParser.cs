@@ -63,7 +63,7 @@ namespace ceo190K {
         }
 
         public void aU(string value) {
-            yf(value);
+            SetODataVersion(value);
         }
 
         public bool ga() {
@@ -87,7 +87,7 @@ namespace ceo190K {
             }
         }
 
-        public override EdmModel gX() {
+        public override EdmModel Metadata() {
             return metadata;
         }
 
@@ -330,7 +330,7 @@ namespace ceo190K {
                     string version = B.B("Version");
                     if (!AL.IsNullOrEmpty(version) && version.Equals("4.0")) {
                         dga = 4d;
-                        D(8, "Set detected ODataVersion based on $metadata to: " + dga);
+                        Log(8, "Set detected ODataVersion based on $metadata to: " + dga);
                     }
                 } else if (AL.EqualsIgnoreCase(currentPath, "/edmx/dataservices")) {
                     double dataServiceVersion = -1d;
@@ -349,7 +349,7 @@ namespace ceo190K {
                     if (maxDataServiceVersion > dga) {
                         dga = maxDataServiceVersion;
                     }
-                    D(8, "Set detected ODataVersion based on $metadata to: " + dga);
+                    Log(8, "Set detected ODataVersion based on $metadata to: " + dga);
                 } else if (qualifiedName.Equals("Schema")) {
                     EdmSchema schema = new EdmSchema();
                     schema.I = B.B("Namespace");

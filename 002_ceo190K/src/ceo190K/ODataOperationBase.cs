@@ -5,12 +5,12 @@ namespace ceo190K {
 		protected internal void H(OperationContext context) {
 			bool check = AL.IsNullOrEmpty(context.GetInput("odataversion"));
 			if (!check) {
-				this.C.yf(context.GetInput("odataversion"));
+				this.C.SetODataVersion(context.GetInput("odataversion"));
 			}
 
 			check = AL.IsNullOrEmpty(context.GetInput("format"));
 			if (!check) {
-				this.C.yG(context.GetInput("format"));
+				this.C.SetFormat(context.GetInput("format"));
 			}
 		}
 	}

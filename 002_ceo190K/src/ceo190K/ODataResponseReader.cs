@@ -177,7 +177,7 @@ namespace ceo190K {
             dfv = settings;
             // The OData version is applied first, since ConfigureJson picks paths by version
             // through dga.
-            yf(settings.GetInput("odataversion"));
+            SetODataVersion(settings.GetInput("odataversion"));
             this.useIdUrl = AL.ParseBool(dfv.GetInput("useidurl"), useIdUrl);
             // Every "parentid:*" setting is stored under its key with the first 9 characters
             // removed. That is the length of "parentid:", so "parentid:Orders" is stored as
@@ -224,7 +224,7 @@ namespace ceo190K {
         /// version.
         /// </summary>
         public void aU(string version) {
-            this.yf(version);
+            this.SetODataVersion(version);
             this.ConfigureJson(this.dfv);
         }
         /// <summary>

@@ -51,7 +51,7 @@ namespace ceo190K {
                         dgc = AL.ParseBool(dfv.GetInput("useidurl"), dgc);
                     }
                 }
-                public void m(string url, string mode, string method) {
+                public void Get(string url, string mode, string method) {
                     SetCharset(dfv.GetInput("charset"));
 
                     HttpRequestSettings request = new HttpRequestSettings(dfv.Input());
@@ -132,19 +132,19 @@ namespace ceo190K {
                         dfv.Publish();
                     }
                 }
-                public virtual EdmModel gX() {
+                public virtual EdmModel Metadata() {
                     return metadata;
                 }
-                public virtual void x() {
+                public virtual void ClearMetadata() {
                     metadata = null;
                 }
-                public void L(bool option) {
+                public void LoadMetadata(bool option) {
                     dfx = "XML";
                     SetCharset(dfv.GetInput("charset"));
 
                     ODataMetadataParser parser = new ODataMetadataParser(dfv);
-                    parser.yf(dga.ToString());
-                    parser.yG(dfx);
+                    parser.SetODataVersion(dga.ToString());
+                    parser.SetFormat(dfx);
                     parser.Y(option);
 
                     if(!AL.IsNullOrEmpty(dfv.GetInput("_metadatafile"))) {
@@ -168,12 +168,12 @@ namespace ceo190K {
                         }
 
                         SendRequest(url,"",request,parser,"GET",false,"");
-                        metadata = parser.gX();
-                        parser.x();
+                        metadata = parser.Metadata();
+                        parser.ClearMetadata();
                         parser.gM();
                     }
                 }
-                public void N() {
+                public void GetServiceDocument() {
                     this.ReadServiceDocument(true);
                 }
                 private void ReadServiceDocument(bool option) {
@@ -241,7 +241,7 @@ namespace ceo190K {
                         dfv.Publish();
                     }
                 }
-                public void D(string method) {
+                public void Insert(string method) {
                     SetCharset(dfv.GetInput("charset"));
                     HttpRequestSettings request = new HttpRequestSettings(dfv.Input());
                     if(dfx.Equals("")) {
@@ -395,7 +395,7 @@ namespace ceo190K {
                     dfv.SetOutput("id",dfv.GetInput("id"));
                     dfv.Publish();
                 }
-                public void W(string method) {
+                public void Delete(string method) {
                     SetCharset(dfv.GetInput("charset"));
                     HttpRequestSettings request = new HttpRequestSettings(dfv.Input());
 
@@ -440,7 +440,7 @@ namespace ceo190K {
                         SendRequest(url,"",request,null,"POST",false,"id");
                     }
                 }
-                public void S() {
+                public void Batch() {
                     HttpRequestSettings request = new HttpRequestSettings(dfv.Input());
 
                     string url = "";
@@ -499,7 +499,7 @@ namespace ceo190K {
 
                     for(int index = 0; index < contents.Size(); index++) {
                         ODataResponseReader reader = new ODataResponseReader(dfv);
-                        reader.yG(format);
+                        reader.SetFormat(format);
                         string content = (string)contents.Get(index);
                         string error = ResponseErrors.l(content,format,"","", AL.JoinPaths(ODataErrorPaths.r), AL.JoinPaths(ODataErrorPaths.g), null);
 
@@ -518,7 +518,7 @@ namespace ceo190K {
                         }
                     }
                 }
-                public void f(string url) {
+                public void Invoke(string url) {
                     SetCharset(dfv.GetInput("charset"));
                     HttpRequestSettings request = new HttpRequestSettings(dfv.Input());
 
@@ -541,7 +541,7 @@ namespace ceo190K {
                     }
                     SendRequest(url,postData,request,reader,method,false,"");
                 }
-                public void B(string url, string navigation) {
+                public void GetLinks(string url, string navigation) {
                     HttpRequestSettings request = new HttpRequestSettings(dfv.Input());
                     if(!url.EndsWith("/")) {
                         url = url + "/";
@@ -592,7 +592,7 @@ namespace ceo190K {
                         xmlReader.ev();
                     }
                 }
-                public void f(string url, string target, string navigation) {
+                public void AddLink(string url, string target, string navigation) {
                     SetCharset(dfv.GetInput("charset"));
                     HttpRequestSettings request = new HttpRequestSettings(dfv.Input());
 
@@ -626,7 +626,7 @@ namespace ceo190K {
                     }
                     SendRequest(linksUrl,body,request,null,method,false,"");
                 }
-                public void m(string url, string target) {
+                public void DeleteLink(string url, string target) {
                     SetCharset(dfv.GetInput("charset"));
                     HttpRequestSettings request = new HttpRequestSettings(dfv.Input());
 
@@ -954,11 +954,11 @@ namespace ceo190K {
                     if(dga >= 4) {
                         request.SetHeader("OData-MaxVersion","4.0");
                     }else if(dga >= 2 && dga < 4) {
-                        request.SetHeader("MaxDataServiceVersion",yW(dga));
-                        request.SetHeader("MinDataServiceVersion",yW(dga));
+                        request.SetHeader("MaxDataServiceVersion",VersionHeaderValue(dga));
+                        request.SetHeader("MinDataServiceVersion",VersionHeaderValue(dga));
                     }
                 }
-                public string yW(double version) {
+                public string VersionHeaderValue(double version) {
                     string result = "4.0";
                     if(version >= 4) {
                         result = "4.0";
@@ -974,7 +974,7 @@ namespace ceo190K {
 
                     return result;
                 }
-                public void yf(string version) {
+                public void SetODataVersion(string version) {
                     if(!AL.IsNullOrEmpty(version)) {
                         if(version.IndexOf(';') > 0) {
                             version = StringHelpers.Substring(version,0,version.IndexOf(';'));
@@ -984,17 +984,17 @@ namespace ceo190K {
                         }else{
                             dga = AL.ParseRounded(version,3,CultureInfo.GetCultureInfo("en-US"));
                         }
-                        D(8, "Detected ODataVersion set to: " + (dga == -1 ? "Auto" : dga.ToString()));
+                        Log(8, "Detected ODataVersion set to: " + (dga == -1 ? "Auto" : dga.ToString()));
                     }
                 }
-                public void yG(string format) {
+                public void SetFormat(string format) {
                     if(format.ToUpper().Equals("JSON") || format.ToUpper().Equals("XML")) {
                         dfx = format;
                     }else if(format.Equals("ATOM")) {
                         dfx = "XML";
                     }
                 }
-                protected internal void D(int level, string message) {
+                protected internal void Log(int level, string message) {
                     if(!AL.IsNullOrEmpty(dfv.GetInput("logfile")) && !AL.IsNullOrEmpty(dfv.GetInput("verbosity")) && AL.ParseInt(dfv.GetInput("verbosity"),1) >= level) {
                         LogFile.Open(dfv.GetInput("logfile")).Write(AL.ParseInt(dfv.GetInput("verbosity"),1),message);
                     }

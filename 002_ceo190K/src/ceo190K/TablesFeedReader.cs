@@ -208,7 +208,7 @@ namespace ceo190K {
 		/// </summary>
 		/// <param name="moniker"></param>
 		public void aU(string moniker) {
-			yf(moniker);
+			SetODataVersion(moniker);
 		}
 
 		/// <summary>
