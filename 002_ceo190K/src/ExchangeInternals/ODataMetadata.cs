@@ -124,9 +124,9 @@ namespace ceo190K {
 	/// <summary>Reads an entity set, entity or navigation of an OData service (GET) and publishes its rows.</summary>
 	internal class ODataGetOperation : ODataOperationBase, IOperation {
 		public void Run(OperationContext context) {
-			this.C = new ODataService(context);
-			this.H(context);
-			this.C.Get(context.GetInput("url"), AL.DefaultIfEmpty(context.GetInput("urltype"), "direct"), context.GetInput("method"));
+			this.Service = new ODataService(context);
+			this.ApplyVersionAndFormat(context);
+			this.Service.Get(context.GetInput("url"), AL.DefaultIfEmpty(context.GetInput("urltype"), "direct"), context.GetInput("method"));
 		}
 
 		public string Describe() {

@@ -2,9 +2,9 @@ namespace ceo190K {
 	using EvdeFen.Sql;
 	internal class ODataBatchOperation : ODataOperationBase, IOperation {
 		public void Run(OperationContext context) {
-			this.C = new ODataService(context);
-			this.H(context);
-			this.C.Batch();
+			this.Service = new ODataService(context);
+			this.ApplyVersionAndFormat(context);
+			this.Service.Batch();
 		}
 		public string Describe() {
 			return "";

@@ -2,9 +2,9 @@ namespace ceo190K {
 	using EvdeFen.Sql;
 	internal class ODataInsertOperation : ODataOperationBase, IOperation {
 		public void Run(OperationContext context) {
-			this.C = new ODataService(context);
-			this.H(context);
-			this.C.Insert(context.GetInput(""));
+			this.Service = new ODataService(context);
+			this.ApplyVersionAndFormat(context);
+			this.Service.Insert(context.GetInput(""));
 		}
 		public string Describe() {
 			return "";

@@ -2,12 +2,12 @@ namespace ceo190K {
 	using EvdeFen.Sql;
 	internal class ODataMetadataOperation : ODataOperationBase, IOperation {
 		public void Run(OperationContext context) {
-			this.C = new ODataService(context);
-			this.H(context);
-			this.C.LoadMetadata(true);
+			this.Service = new ODataService(context);
+			this.ApplyVersionAndFormat(context);
+			this.Service.LoadMetadata(true);
 		}
 		public EdmModel m() {
-			return this.C != null ? this.C.Metadata() : null;
+			return this.Service != null ? this.Service.Metadata() : null;
 		}
 		public string Describe() {
 			return "";

@@ -2,9 +2,9 @@ namespace ceo190K {
 	using EvdeFen.Sql;
 	internal class ODataServiceDocumentOperation : ODataOperationBase, IOperation {
 		public void Run(OperationContext context) {
-			this.C = new ODataService(context);
-			this.H(context);
-			this.C.GetServiceDocument();
+			this.Service = new ODataService(context);
+			this.ApplyVersionAndFormat(context);
+			this.Service.GetServiceDocument();
 		}
 		public string Describe() {
 			return "";

@@ -2,9 +2,9 @@ namespace ceo190K {
 	using EvdeFen.Sql;
 	internal class Vjq : ODataOperationBase, IOperation {
 		public void Run(OperationContext context) {
-			this.C = new ODataService(context);
-			this.H(context);
-			this.C.LoadMetadata(true);
+			this.Service = new ODataService(context);
+			this.ApplyVersionAndFormat(context);
+			this.Service.LoadMetadata(true);
 		}
 		public string Describe() {
 			return "";
