@@ -63,8 +63,8 @@ namespace ceo190K {
 			if (single) {
 				parentType = "Singleton";
 			}
-			ConfigureJson(dfv);
-			ConfigureXml(dfv);
+			ConfigureJson(Context);
+			ConfigureXml(Context);
 		}
 	}
 }

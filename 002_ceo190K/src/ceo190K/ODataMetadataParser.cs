@@ -23,7 +23,7 @@ namespace ceo190K {
         private bool getFunctions = false;
 
         public ODataMetadataParser(OperationContext settings) {
-            dfv = settings;
+            Context = settings;
             string url = settings.GetInput("url");
             if (!AL.IsNullOrEmpty(settings.GetInput(""))) {
                 url = settings.GetInput("");
@@ -152,8 +152,8 @@ namespace ceo190K {
                 }
                 throw new OperationException("xml", AL.ErrorMessage(parseError));
             }
-            metadata.I = dga;
-            bool sortColumns = AL.ParseBool(dfv.GetInput("sortcolumns"), true);
+            metadata.I = ODataVersion;
+            bool sortColumns = AL.ParseBool(Context.GetInput("sortcolumns"), true);
             if (includeEntityTypes) {
                 for (int index = 0; index < pendingComplexTypes.Size(); index++) {
                     EdmPendingComplexType pending = (EdmPendingComplexType)pendingComplexTypes.Get(index);
@@ -241,7 +241,7 @@ namespace ceo190K {
 
         private void ResolveNavigationTypes(EdmEntityType entityType) {
             foreach (EdmNavigationProperty navigation in entityType.U) {
-                if (dga >= 4d) {
+                if (ODataVersion >= 4d) {
                     string type = navigation.R;
                     if (type.StartsWith("Collection(")) {
                         navigation.R = StringHelpers.Substring(type, 11, type.Length - 1);
@@ -329,8 +329,8 @@ namespace ceo190K {
                 if (AL.EqualsIgnoreCase(currentPath, "/edmx")) {
                     string version = B.B("Version");
                     if (!AL.IsNullOrEmpty(version) && version.Equals("4.0")) {
-                        dga = 4d;
-                        Log(8, "Set detected ODataVersion based on $metadata to: " + dga);
+                        ODataVersion = 4d;
+                        Log(8, "Set detected ODataVersion based on $metadata to: " + ODataVersion);
                     }
                 } else if (AL.EqualsIgnoreCase(currentPath, "/edmx/dataservices")) {
                     double dataServiceVersion = -1d;
@@ -343,13 +343,13 @@ namespace ceo190K {
                     if (!AL.IsNullOrEmpty(maxVersionText)) {
                         maxDataServiceVersion = AL.ParseDouble(maxVersionText, maxDataServiceVersion, System.Globalization.CultureInfo.InvariantCulture);
                     }
-                    if (dataServiceVersion > dga) {
-                        dga = dataServiceVersion;
+                    if (dataServiceVersion > ODataVersion) {
+                        ODataVersion = dataServiceVersion;
                     }
-                    if (maxDataServiceVersion > dga) {
-                        dga = maxDataServiceVersion;
+                    if (maxDataServiceVersion > ODataVersion) {
+                        ODataVersion = maxDataServiceVersion;
                     }
-                    Log(8, "Set detected ODataVersion based on $metadata to: " + dga);
+                    Log(8, "Set detected ODataVersion based on $metadata to: " + ODataVersion);
                 } else if (qualifiedName.Equals("Schema")) {
                     EdmSchema schema = new EdmSchema();
                     schema.I = B.B("Namespace");
@@ -554,7 +554,7 @@ namespace ceo190K {
                     } else if (qualifiedName.Equals("NavigationProperty")) {
                         EdmNavigationProperty navigation = new EdmNavigationProperty();
                         navigation.P = B.B("Name");
-                        if (dga >= 4d) {
+                        if (ODataVersion >= 4d) {
                             if (!AL.IsNullOrEmpty(B.B("containstarget"))) {
                                 navigation.x = AL.ParseBool(B.B("containstarget"), false);
                             }
@@ -568,7 +568,7 @@ namespace ceo190K {
                         }
                         currentEntityType.U.Add(navigation);
                     } else if (qualifiedName.Equals("ReferentialConstraint")) {
-                        if (dga >= 4d && currentEntityType.U.V() > 0) {
+                        if (ODataVersion >= 4d && currentEntityType.U.V() > 0) {
                             EdmNavigationProperty navigation = currentEntityType.U.W();
                             EdmReferentialConstraint constraint = new EdmReferentialConstraint();
                             constraint.p = B.B("Property");

@@ -174,11 +174,11 @@ namespace ceo190K {
         /// those fields are assigned.
         /// </summary>
         public ODataResponseReader(OperationContext settings) {
-            dfv = settings;
+            Context = settings;
             // The OData version is applied first, since ConfigureJson picks paths by version
-            // through dga.
+            // through ODataVersion.
             SetODataVersion(settings.GetInput("odataversion"));
-            this.useIdUrl = AL.ParseBool(dfv.GetInput("useidurl"), useIdUrl);
+            this.useIdUrl = AL.ParseBool(Context.GetInput("useidurl"), useIdUrl);
             // Every "parentid:*" setting is stored under its key with the first 9 characters
             // removed. That is the length of "parentid:", so "parentid:Orders" is stored as
             // "Orders".
@@ -188,22 +188,22 @@ namespace ceo190K {
                 key = entry;
                 parentIds.Put(StringHelpers.Substring(key, 9), settings.GetInput(key));
             }
-            if (!AL.IsNullOrEmpty(dfv.GetInput("format"))) {
+            if (!AL.IsNullOrEmpty(Context.GetInput("format"))) {
                 // The format is upper-cased so that the later comparisons with "JSON" and "XML"
                 // match whatever case the setting used.
-                dfx = dfv.GetInput("format").ToUpper();
+                Format = Context.GetInput("format").ToUpper();
             }
-            if (!AL.IsNullOrEmpty(dfv.GetInput("collectionformat"))) {
-                CollectionFormat = dfv.GetInput("collectionformat").ToLower();
+            if (!AL.IsNullOrEmpty(Context.GetInput("collectionformat"))) {
+                CollectionFormat = Context.GetInput("collectionformat").ToLower();
             }
-            if (!AL.IsNullOrEmpty(dfv.GetInput("pushOnNavigation"))) {
-                this.NavigationProperty = dfv.GetInput("pushOnNavigation");
+            if (!AL.IsNullOrEmpty(Context.GetInput("pushOnNavigation"))) {
+                this.NavigationProperty = Context.GetInput("pushOnNavigation");
             }
-            if (!AL.IsNullOrEmpty(dfv.GetInput("parentType"))) {
-                parentType = dfv.GetInput("parentType");
+            if (!AL.IsNullOrEmpty(Context.GetInput("parentType"))) {
+                parentType = Context.GetInput("parentType");
             }
-            if (!AL.IsNullOrEmpty(dfv.GetInput("navigationType"))) {
-                navigationType = dfv.GetInput("navigationType");
+            if (!AL.IsNullOrEmpty(Context.GetInput("navigationType"))) {
+                navigationType = Context.GetInput("navigationType");
             }
             // JSON is configured before XML. ConfigureJson may change parentType from a navigation
             // value to "EntitySet" or "Singleton", and ConfigureXml then sees the changed value.
@@ -225,7 +225,7 @@ namespace ceo190K {
         /// </summary>
         public void aU(string version) {
             this.SetODataVersion(version);
-            this.ConfigureJson(this.dfv);
+            this.ConfigureJson(this.Context);
         }
         /// <summary>
         /// Sends the value to every reader that exists, so the same setting applies whichever
@@ -248,18 +248,18 @@ namespace ceo190K {
         /// </summary>
         public void ai(string contentType) {
             if (!AL.IsNullOrEmpty(contentType) && contentType.ToLower().Contains("json")) {
-                this.dfx = "JSON";
+                this.Format = "JSON";
                 if (this.CollectionFormat.Equals("")) {
                     this.CollectionFormat = "json";
                 }
             } else {
                 if (!AL.IsNullOrEmpty(contentType) && (contentType.Contains("xml") || contentType.Contains("atom"))) {
-                    this.dfx = "XML";
+                    this.Format = "XML";
                     if (this.CollectionFormat.Equals("")) {
                         this.CollectionFormat = "xml";
                     }
                 } else {
-                    this.dfx = contentType;
+                    this.Format = contentType;
                 }
             }
         }
@@ -271,7 +271,7 @@ namespace ceo190K {
         public void ac(string text) {
             if (this.error == null) {
                 try {
-                    if (this.dfx.Equals("JSON")) {
+                    if (this.Format.Equals("JSON")) {
                         if (this.pagingReader != null) {
                             this.pagingReader.Y(this.CollectionFormat);
                             this.pagingReader.I(text);
@@ -279,11 +279,11 @@ namespace ceo190K {
                             this.jsonReader.N(text);
                         }
                     } else {
-                        if (this.dfx.Equals("XML")) {
+                        if (this.Format.Equals("XML")) {
                             this.xmlReader.T(this.CollectionFormat);
                             this.xmlReader.m(text);
                         } else {
-                            this.error = OperationErrors.Create("500", "Invalid markup. Expected xml or json, but instead found [{0}].", new object[] { this.dfx });
+                            this.error = OperationErrors.Create("500", "Invalid markup. Expected xml or json, but instead found [{0}].", new object[] { this.Format });
                         }
                     }
                 } catch (Exception ex) {
@@ -293,12 +293,12 @@ namespace ceo190K {
         }
         /// <summary>
         /// Chunked variant of ac with the same routing and error rules. It must be called only
-        /// after ai has set the format, or dfx may not be "JSON" or "XML".
+        /// after ai has set the format, or Format may not be "JSON" or "XML".
         /// </summary>
         public void te(char[] buffer, int offset, int length) {
             if (this.error == null) {
                 try {
-                    if (this.dfx.Equals("JSON")) {
+                    if (this.Format.Equals("JSON")) {
                         if (this.pagingReader != null) {
                             this.pagingReader.Y(this.CollectionFormat);
                             this.pagingReader.A(buffer, offset, length);
@@ -306,11 +306,11 @@ namespace ceo190K {
                             this.jsonReader.J(buffer, offset, length);
                         }
                     } else {
-                        if (this.dfx.Equals("XML")) {
+                        if (this.Format.Equals("XML")) {
                             this.xmlReader.T(this.CollectionFormat);
                             this.xmlReader.Q(buffer, offset, length);
                         } else {
-                            this.error = OperationErrors.Create("500", "Invalid markup. Expected xml or json, but instead found [{0}].", new object[] { this.dfx });
+                            this.error = OperationErrors.Create("500", "Invalid markup. Expected xml or json, but instead found [{0}].", new object[] { this.Format });
                         }
                     }
                 } catch (Exception ex) {
@@ -331,13 +331,13 @@ namespace ceo190K {
                         // With no next link, paging still continues with the marker "cdataoffset",
                         // but only when the reader reached the end of an object and a "top" limit
                         // was given.
-                        if (this.pagingReader.x() && !AL.IsNullOrEmpty(this.dfv.GetInput("top"))) {
-                            this.dfv.SetOutput("meta:keeppaging", "cdataoffset");
-                            this.dfv.Publish();
+                        if (this.pagingReader.x() && !AL.IsNullOrEmpty(this.Context.GetInput("top"))) {
+                            this.Context.SetOutput("meta:keeppaging", "cdataoffset");
+                            this.Context.Publish();
                         }
                     } else {
-                        this.dfv.SetOutput("meta:keeppaging", this.pagingReader.NextLink);
-                        this.dfv.Publish();
+                        this.Context.SetOutput("meta:keeppaging", this.pagingReader.NextLink);
+                        this.Context.Publish();
                     }
                 }
             }
@@ -347,8 +347,8 @@ namespace ceo190K {
             if (this.xmlReader != null) {
                 this.xmlReader.Q();
                 if (this.xmlReader.B == 0 && !AL.IsNullOrEmpty(this.xmlReader.o)) {
-                    this.dfv.SetOutput("meta:keeppaging", this.xmlReader.o);
-                    this.dfv.Publish();
+                    this.Context.SetOutput("meta:keeppaging", this.xmlReader.o);
+                    this.Context.Publish();
                 }
             }
         }
@@ -449,16 +449,16 @@ namespace ceo190K {
             }
             string resultsPath = "/json/d/results/";
             // With version 1, results sit directly under "d" and not under "d/results".
-            if (this.dga == 1d) {
+            if (this.ODataVersion == 1d) {
                 resultsPath = "/json/d/";
             }
             string entityName = "";
             if (!AL.IsNullOrEmpty(settings.GetInput("xpathentityname"))) {
                 entityName = settings.GetInput("xpathentityname");
             }
-            int subRepeatCount = dfv.CountInput("subrepeatXPaths");
+            int subRepeatCount = Context.CountInput("subrepeatXPaths");
             for (int index = 0; index < subRepeatCount; index++) {
-                subPaths.Add(dfv.GetInputAt("subrepeatXPaths", index));
+                subPaths.Add(Context.GetInputAt("subrepeatXPaths", index));
             }
             if (!AL.IsNullOrEmpty(this.NavigationProperty)) {
                 if (this.pagingReader == null) {
@@ -482,7 +482,7 @@ namespace ceo190K {
                 } else {
                     // From version 4 on, navigation children sit directly under the property name
                     // inside "value" (entity set) or the root object (singleton).
-                    if (this.dga >= 4d) {
+                    if (this.ODataVersion >= 4d) {
                         if (this.parentType.Equals("EntitySet")) {
                             repeatPaths.Add("/json/value");
                             subPaths.Add("/json/value/" + this.NavigationProperty);
@@ -589,7 +589,7 @@ namespace ceo190K {
                 }
                 // The repeat-name element map is built only when "setrepeatnameelementmap"
                 // converts to true.
-                if (AL.ParseBool(dfv.GetInput("setrepeatnameelementmap"), false)) {
+                if (AL.ParseBool(Context.GetInput("setrepeatnameelementmap"), false)) {
                     OrderedNameMap repeatNameMap = new OrderedNameMap();
                     for (int index = 0; index < settings.CountInput("repeatnameelementmap:path"); index++) {
                         repeatNameMap.Put("/json/" + settings.GetInputAt("repeatnameelementmap:path", index), settings.GetInputAt("repeatnameelementmap:name", index));

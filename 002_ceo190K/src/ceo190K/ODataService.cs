@@ -15,46 +15,46 @@ using System.Security;
 namespace ceo190K {
             internal class ODataService
             {
-                protected internal OperationContext dfv;
-                protected internal TypedHashtable<string, ODataColumn> u = new TypedHashtable<string, ODataColumn>();
-                protected internal string dfw = "utf-8";
-                protected internal string J = "";
-                protected internal string dfx = "";
-                protected internal string e = "yyyy-MM-dd";
-                protected internal string dfy = "yyyy-MM-dd'T'HH:mm:ss"; //Edm.DateTime date time format
-                protected internal string dfz = "yyyy-MM-dd'T'HH:mm:ss.fffzzz"; //Edm.DateTimeOffset date time format with milliseconds and Offset
-                protected internal string P = null;
-                protected internal double dga = -1;
-                protected internal ServiceDateTime dgb = new ServiceDateTime();
-                protected internal bool dgc = false;
+                protected internal OperationContext Context;
+                protected internal TypedHashtable<string, ODataColumn> Properties = new TypedHashtable<string, ODataColumn>();
+                protected internal string Charset = "utf-8";
+                protected internal string ServiceRoot = "";
+                protected internal string Format = "";
+                protected internal string DateFormat = "yyyy-MM-dd";
+                protected internal string DateTimeFormat = "yyyy-MM-dd'T'HH:mm:ss"; //Edm.DateTime date time format
+                protected internal string DateTimeOffsetFormat = "yyyy-MM-dd'T'HH:mm:ss.fffzzz"; //Edm.DateTimeOffset date time format with milliseconds and Offset
+                protected internal string ConvertToTimezone = null;
+                protected internal double ODataVersion = -1;
+                protected internal ServiceDateTime DateTimes = new ServiceDateTime();
+                protected internal bool UseIdUrl = false;
                 private EdmModel metadata = null;
                 private static byte[] utf8Bom = new byte[] {0xEF,0xBB,0xBF}; //Byte order mark UTF8
                 public ODataService() {
                 }
                 public ODataService(OperationContext options) {
-                    dfv = options;
+                    Context = options;
                     
                     //Use Custom Date Format if Specified
-                    if (!AL.IsNullOrEmpty(dfv.GetInput("DateTimeFormat"))) {
-                        dfy = dfv.GetInput("DateTimeFormat");
+                    if (!AL.IsNullOrEmpty(Context.GetInput("DateTimeFormat"))) {
+                        DateTimeFormat = Context.GetInput("DateTimeFormat");
                     }
-                    if (!AL.IsNullOrEmpty(dfv.GetInput("DateFormat"))) {
-                        e = dfv.GetInput("DateFormat");
+                    if (!AL.IsNullOrEmpty(Context.GetInput("DateFormat"))) {
+                        DateFormat = Context.GetInput("DateFormat");
                     }
-                    if (!AL.IsNullOrEmpty(dfv.GetInput("DateTimeOffsetFormat"))) {
-                        dfz = dfv.GetInput("DateTimeOffsetFormat");
+                    if (!AL.IsNullOrEmpty(Context.GetInput("DateTimeOffsetFormat"))) {
+                        DateTimeOffsetFormat = Context.GetInput("DateTimeOffsetFormat");
                     }
-                    if (!AL.IsNullOrEmpty(dfv.GetInput("ConvertToTimezone"))) {
-                        P = dfv.GetInput("ConvertToTimezone");
+                    if (!AL.IsNullOrEmpty(Context.GetInput("ConvertToTimezone"))) {
+                        ConvertToTimezone = Context.GetInput("ConvertToTimezone");
                     }
-                    if (!AL.IsNullOrEmpty(dfv.GetInput("useidurl"))) {
-                        dgc = AL.ParseBool(dfv.GetInput("useidurl"), dgc);
+                    if (!AL.IsNullOrEmpty(Context.GetInput("useidurl"))) {
+                        UseIdUrl = AL.ParseBool(Context.GetInput("useidurl"), UseIdUrl);
                     }
                 }
                 public void Get(string url, string mode, string method) {
-                    SetCharset(dfv.GetInput("charset"));
+                    SetCharset(Context.GetInput("charset"));
 
-                    HttpRequestSettings request = new HttpRequestSettings(dfv.Input());
+                    HttpRequestSettings request = new HttpRequestSettings(Context.Input());
 
                     if(AL.IsNullOrEmpty(method)) {
                         method = "GET";
@@ -62,11 +62,11 @@ namespace ceo190K {
                         method = method.ToUpper();
                     }
 
-                    string count = dfv.GetInput("count");
+                    string count = Context.GetInput("count");
 
                     if(mode.Equals("search") || mode.Equals("id") || mode.Equals("entityhref")) {
-                        if(!AL.IsNullOrEmpty(J)) {
-                            url = T(J,mode);
+                        if(!AL.IsNullOrEmpty(ServiceRoot)) {
+                            url = T(ServiceRoot,mode);
                         }else{
                             url = T(url,mode);
                         }
@@ -74,25 +74,25 @@ namespace ceo190K {
                         url = ValidateUrl(url);
                     }
 
-                    ODataResponseReader reader = new ODataResponseReader(dfv);
-                    if(AL.IsNullOrEmpty(J) && !AL.IsNullOrEmpty(dfv.GetInput("baseurl"))) {
-                        J = dfv.GetInput("baseurl");
+                    ODataResponseReader reader = new ODataResponseReader(Context);
+                    if(AL.IsNullOrEmpty(ServiceRoot) && !AL.IsNullOrEmpty(Context.GetInput("baseurl"))) {
+                        ServiceRoot = Context.GetInput("baseurl");
                     }
-                    if(!J.EndsWith("/")) {
-                        J = J = J + "/";
+                    if(!ServiceRoot.EndsWith("/")) {
+                        ServiceRoot = ServiceRoot = ServiceRoot + "/";
                     }
 
                     if(mode.Equals("id")) {
                         reader.dgp = true;
                     }
-                    if("Singleton".Equals(dfv.GetInput("kind"))) {
+                    if("Singleton".Equals(Context.GetInput("kind"))) {
                         reader.Y = true;
                     }
-                    if(!AL.IsNullOrEmpty(dfv.GetInput("collectionformat"))) {
-                        reader.dgq = dfv.GetInput("collectionformat").ToLower();
+                    if(!AL.IsNullOrEmpty(Context.GetInput("collectionformat"))) {
+                        reader.dgq = Context.GetInput("collectionformat").ToLower();
                     }
-                    if(!AL.IsNullOrEmpty(dfv.GetInput("pushOnNavigation"))) {
-                        reader.f = dfv.GetInput("pushOnNavigation");
+                    if(!AL.IsNullOrEmpty(Context.GetInput("pushOnNavigation"))) {
+                        reader.f = Context.GetInput("pushOnNavigation");
                     }
                     if(AL.IsNullOrEmpty(count) || !count.ToLower().Equals("countonly")) {
                         AddAcceptHeader(request);
@@ -102,7 +102,7 @@ namespace ceo190K {
 
                     url = AL.Replace(url,"&apos;","'");
 
-                    string postData = dfv.GetInput("postdata");
+                    string postData = Context.GetInput("postdata");
                     if(AL.IsNullOrEmpty(postData)) {
                         postData = "";
                     }
@@ -127,9 +127,9 @@ namespace ceo190K {
                                 offset = 3;
                             }
                         } 
-                        dfv.Output().nv(true);
-                        dfv.Output().SetAttribute("count", AL.Utf8Text(body,offset,body.Length - offset));
-                        dfv.Publish();
+                        Context.Output().nv(true);
+                        Context.Output().SetAttribute("count", AL.Utf8Text(body,offset,body.Length - offset));
+                        Context.Publish();
                     }
                 }
                 public virtual EdmModel Metadata() {
@@ -139,28 +139,28 @@ namespace ceo190K {
                     metadata = null;
                 }
                 public void LoadMetadata(bool option) {
-                    dfx = "XML";
-                    SetCharset(dfv.GetInput("charset"));
+                    Format = "XML";
+                    SetCharset(Context.GetInput("charset"));
 
-                    ODataMetadataParser parser = new ODataMetadataParser(dfv);
-                    parser.SetODataVersion(dga.ToString());
-                    parser.SetFormat(dfx);
+                    ODataMetadataParser parser = new ODataMetadataParser(Context);
+                    parser.SetODataVersion(ODataVersion.ToString());
+                    parser.SetFormat(Format);
                     parser.Y(option);
 
-                    if(!AL.IsNullOrEmpty(dfv.GetInput("_metadatafile"))) {
-                        parser.ac(dfv.GetInput("_metadatafile"));
+                    if(!AL.IsNullOrEmpty(Context.GetInput("_metadatafile"))) {
+                        parser.ac(Context.GetInput("_metadatafile"));
                         parser.gM();
                     }else{
                         string url = "";
-                        if(!AL.IsNullOrEmpty(dfv.GetInput("_odataserviceurl"))) {
-                            url = T(dfv.GetInput("_odataserviceurl"),"metadata");
-                        }else if(!AL.IsNullOrEmpty(J)) {
-                            url = T(J,"metadata");
+                        if(!AL.IsNullOrEmpty(Context.GetInput("_odataserviceurl"))) {
+                            url = T(Context.GetInput("_odataserviceurl"),"metadata");
+                        }else if(!AL.IsNullOrEmpty(ServiceRoot)) {
+                            url = T(ServiceRoot,"metadata");
                         }else{
-                            url = T(dfv.GetInput("url"),"metadata");
+                            url = T(Context.GetInput("url"),"metadata");
                         }
 
-                        HttpRequestSettings request = new HttpRequestSettings(dfv.Input());
+                        HttpRequestSettings request = new HttpRequestSettings(Context.Input());
                         AddVersionHeaders(request);
 
                         if(request.Cy().Contains("accept")) {
@@ -177,43 +177,43 @@ namespace ceo190K {
                     this.ReadServiceDocument(true);
                 }
                 private void ReadServiceDocument(bool option) {
-                    SetCharset(dfv.GetInput("charset"));
+                    SetCharset(Context.GetInput("charset"));
 
-                    HttpRequestSettings request = new HttpRequestSettings(dfv.Input());
+                    HttpRequestSettings request = new HttpRequestSettings(Context.Input());
 
                     string serviceUrl = "";
-                    if(!AL.IsNullOrEmpty(dfv.GetInput("_odataserviceurl"))) {
-                        serviceUrl = dfv.GetInput("_odataserviceurl");
-                    }else if(!AL.IsNullOrEmpty(J)) {
-                        serviceUrl = ValidateUrl(J);
+                    if(!AL.IsNullOrEmpty(Context.GetInput("_odataserviceurl"))) {
+                        serviceUrl = Context.GetInput("_odataserviceurl");
+                    }else if(!AL.IsNullOrEmpty(ServiceRoot)) {
+                        serviceUrl = ValidateUrl(ServiceRoot);
                     }else{
-                        serviceUrl = ValidateUrl(dfv.GetInput("url"));
+                        serviceUrl = ValidateUrl(Context.GetInput("url"));
                     }
 
-                    if(AL.IsNullOrEmpty(J)) {
-                        J = serviceUrl;
+                    if(AL.IsNullOrEmpty(ServiceRoot)) {
+                        ServiceRoot = serviceUrl;
                     }
 
-                    if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
+                    if(Format.Equals("ATOM") || Format.Equals("XML")) {
                         request.SetHeader("accept","application/atom+xml,application/atomsvc+xml,application/xml");
-                    }else if(dfx.Equals("JSON")) {
+                    }else if(Format.Equals("JSON")) {
                         request.Cy().Put("accept","application/json");
                     }
 
                     AddVersionHeaders(request);
 
-                    bool allowResourceUrl = AL.ParseBool(dfv.GetInput("allowresourceurl"), false);
+                    bool allowResourceUrl = AL.ParseBool(Context.GetInput("allowresourceurl"), false);
 
-                    TablesFeedReader parser = new TablesFeedReader(dfv);
+                    TablesFeedReader parser = new TablesFeedReader(Context);
                     parser.G(option);
-                    parser.J = serviceUrl;
+                    parser.ServiceRoot = serviceUrl;
 
-                    if(!parser.J.EndsWith("/")) {
-                        parser.J = parser.J + "/";
+                    if(!parser.ServiceRoot.EndsWith("/")) {
+                        parser.ServiceRoot = parser.ServiceRoot + "/";
                     }
 
-                    if(!AL.IsNullOrEmpty(dfv.GetInput("customurlparams"))) {
-                        serviceUrl = serviceUrl + "?" + dfv.GetInput("customurlparams");
+                    if(!AL.IsNullOrEmpty(Context.GetInput("customurlparams"))) {
+                        serviceUrl = serviceUrl + "?" + Context.GetInput("customurlparams");
                     }
                     SendRequest(serviceUrl,"",request,parser,"GET",false,"");
 
@@ -221,31 +221,31 @@ namespace ceo190K {
                     if(allowResourceUrl) {
                         isResource = parser.u();
                         if(isResource) {
-                            parser.Y(parser.I(),parser.dfx);
+                            parser.Y(parser.I(),parser.Format);
                             parser.gM();
                             serviceUrl = StringHelpers.Substring(serviceUrl,0,serviceUrl.LastIndexOf('/') + 1);
                             try{
-                                parser.J = serviceUrl;
-                                if(!parser.J.EndsWith("/")) {
-                                    parser.J = parser.J + "/";
+                                parser.ServiceRoot = serviceUrl;
+                                if(!parser.ServiceRoot.EndsWith("/")) {
+                                    parser.ServiceRoot = parser.ServiceRoot + "/";
                                 }
                                 parser.T();
                                 SendRequest(serviceUrl,"",request,parser,"GET",false,"");
-                                dfv.SetOutput("_odataserviceurl",serviceUrl);
+                                Context.SetOutput("_odataserviceurl",serviceUrl);
                             }catch(System.Exception) {}
                         }
                     }
                     parser.gM();
                     if(parser.o().Length > 0) {
-                        dfv.SetOutput("_odatatablefeeddata",parser.o());
-                        dfv.Publish();
+                        Context.SetOutput("_odatatablefeeddata",parser.o());
+                        Context.Publish();
                     }
                 }
                 public void Insert(string method) {
-                    SetCharset(dfv.GetInput("charset"));
-                    HttpRequestSettings request = new HttpRequestSettings(dfv.Input());
-                    if(dfx.Equals("")) {
-                        dfx = "XML";
+                    SetCharset(Context.GetInput("charset"));
+                    HttpRequestSettings request = new HttpRequestSettings(Context.Input());
+                    if(Format.Equals("")) {
+                        Format = "XML";
                     }
                     if(AL.IsNullOrEmpty(method)) {
                         method = "POST";
@@ -253,16 +253,16 @@ namespace ceo190K {
                         method = method.ToUpper();
                     }
                     string url = "";
-                    if(!AL.IsNullOrEmpty(J)) {
-                        url = T(J,"insert");
+                    if(!AL.IsNullOrEmpty(ServiceRoot)) {
+                        url = T(ServiceRoot,"insert");
                     }else{
-                        url = T(dfv.GetInput("url"),"insert");
+                        url = T(Context.GetInput("url"),"insert");
                     }
                     this.AddRequestDigest(request,url);
 
                     this.A();
 
-                    string postData = dfv.GetInput("postdata");
+                    string postData = Context.GetInput("postdata");
                     if(postData == null) {
                         postData = "";
                     }
@@ -270,25 +270,25 @@ namespace ceo190K {
                     AddAcceptHeader(request);
                     AddVersionHeaders(request);
 
-                    string link = GetLink(dfv);
-                    if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
+                    string link = GetLink(Context);
+                    if(Format.Equals("ATOM") || Format.Equals("XML")) {
                         request.SetContentType("application/atom+xml");
                     }else{
                         request.SetContentType("application/json");
                     }
 
                     if(AL.IsNullOrEmpty(postData)) {
-                        if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
-                            postData = ODataLiterals.Y("",link,"",dfv.GetInput("schemanamespace") , dfv.GetInput("entityname") , this.u, dga, e, dfy, dfz, this.P, "insert");
+                        if(Format.Equals("ATOM") || Format.Equals("XML")) {
+                            postData = ODataLiterals.Y("",link,"",Context.GetInput("schemanamespace") , Context.GetInput("entityname") , this.Properties, ODataVersion, DateFormat, DateTimeFormat, DateTimeOffsetFormat, this.ConvertToTimezone, "insert");
                         }else{
-                            postData = ODataLiterals.Y("",link,"",dfv.GetInput("schemanamespace") , dfv.GetInput("entityname") , this.u, dga, e, dfy, dfz, AL.ParseBool(dfv.GetInput("excludeType"), false), this.P, "insert");
+                            postData = ODataLiterals.Y("",link,"",Context.GetInput("schemanamespace") , Context.GetInput("entityname") , this.Properties, ODataVersion, DateFormat, DateTimeFormat, DateTimeOffsetFormat, AL.ParseBool(Context.GetInput("excludeType"), false), this.ConvertToTimezone, "insert");
                         }
                     }
 
-                    ODataResponseReader reader = new ODataResponseReader(dfv);
+                    ODataResponseReader reader = new ODataResponseReader(Context);
                     reader.dgp = true;
-                    if(!AL.IsNullOrEmpty(dfv.GetInput("collectionformat"))) {
-                        reader.dgq = dfv.GetInput("collectionformat").ToLower();
+                    if(!AL.IsNullOrEmpty(Context.GetInput("collectionformat"))) {
+                        reader.dgq = Context.GetInput("collectionformat").ToLower();
                     }
                     
                     SentRequest response = null;
@@ -302,26 +302,26 @@ namespace ceo190K {
                     }
                     HttpExchange http = response.L;
                     if(http.ResponseHeaders().ContainsKey("etag")) {
-                        dfv.SetOutput("entry:entry_etag",(string)http.ResponseHeaders().Get("etag"));
+                        Context.SetOutput("entry:entry_etag",(string)http.ResponseHeaders().Get("etag"));
                     }
 
                     if(http.W() == 204) {
                         if(http.ResponseHeaders().ContainsKey("odata-entityid")) {
-                            dfv.SetOutput("id",(string)http.ResponseHeaders().Get("odata-entityid"));
+                            Context.SetOutput("id",(string)http.ResponseHeaders().Get("odata-entityid"));
                         }
-                        dfv.Publish();
+                        Context.Publish();
                     }
                 }
                 public void Q(string method) {
-                    SetCharset(dfv.GetInput("charset"));
-                    HttpRequestSettings request = new HttpRequestSettings(dfv.Input());
+                    SetCharset(Context.GetInput("charset"));
+                    HttpRequestSettings request = new HttpRequestSettings(Context.Input());
 
-                    if(dfx.Equals("")) {
-                        dfx = "XML";
+                    if(Format.Equals("")) {
+                        Format = "XML";
                     }
 
                     if(AL.IsNullOrEmpty(method)) {
-                        if(dga >= 3) {
+                        if(ODataVersion >= 3) {
                             method = "PATCH";
                         }else{
                             method = "MERGE";
@@ -331,33 +331,33 @@ namespace ceo190K {
                     }
 
                     string url = "";
-                    if(!AL.IsNullOrEmpty(dfv.GetInput("id"))) {
-                        url = ValidateUrl(dfv.GetInput("id"));
+                    if(!AL.IsNullOrEmpty(Context.GetInput("id"))) {
+                        url = ValidateUrl(Context.GetInput("id"));
                     }else{
                         throw new WrappedOperationException("You must specify the id in order to perform an update operation.");
                     }
 
-                    if(!AL.IsNullOrEmpty(dfv.GetInput("customurlparams"))) {
-                        url = url + "?" + dfv.GetInput("customurlparams");
+                    if(!AL.IsNullOrEmpty(Context.GetInput("customurlparams"))) {
+                        url = url + "?" + Context.GetInput("customurlparams");
                     }
                     this.AddRequestDigest(request,url);
 
                     AddAcceptHeader(request);
                     AddVersionHeaders(request);
 
-                    if(dfx.Equals("JSON")) {
+                    if(Format.Equals("JSON")) {
                         request.SetContentType("application/json");
                     }else{
                         request.SetContentType("application/xml");
                     }
 
                     bool useEtags = true;
-                    if(!AL.IsNullOrEmpty(dfv.GetInput("useetags"))) {
-                        useEtags = YesNoSetting.Parse(dfv.GetInput("useetags"));
+                    if(!AL.IsNullOrEmpty(Context.GetInput("useetags"))) {
+                        useEtags = YesNoSetting.Parse(Context.GetInput("useetags"));
                     }
                     if(useEtags) {
-                        if(!AL.IsNullOrEmpty(dfv.GetInput("etag"))) {
-                            request.SetHeader("If-Match",dfv.GetInput("etag"));
+                        if(!AL.IsNullOrEmpty(Context.GetInput("etag"))) {
+                            request.SetHeader("If-Match",Context.GetInput("etag"));
                         }else{
                             request.SetHeader("If-Match","*");
                         }
@@ -365,23 +365,23 @@ namespace ceo190K {
 
                     this.A();
 
-                    string postData = dfv.GetInput("postdata");
+                    string postData = Context.GetInput("postdata");
                     if(postData == null) {
                         postData = "";
                     }
 
-                    string link = GetLink(dfv);
+                    string link = GetLink(Context);
 
-                    if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
+                    if(Format.Equals("ATOM") || Format.Equals("XML")) {
                         request.SetContentType("application/atom+xml");
                     }else{
                         request.SetContentType("application/json");
                     }
                     if(AL.IsNullOrEmpty(postData)) {
-                        if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
-                            postData = ODataLiterals.Y(url,link,"",dfv.GetInput("schemanamespace") , dfv.GetInput("entityname") , this.u, dga, e, dfy, dfz, this.P, "update");
+                        if(Format.Equals("ATOM") || Format.Equals("XML")) {
+                            postData = ODataLiterals.Y(url,link,"",Context.GetInput("schemanamespace") , Context.GetInput("entityname") , this.Properties, ODataVersion, DateFormat, DateTimeFormat, DateTimeOffsetFormat, this.ConvertToTimezone, "update");
                         }else{
-                            postData = ODataLiterals.Y("",link,"",dfv.GetInput("schemanamespace") , dfv.GetInput("entityname") , this.u, dga, e, dfy, dfz, AL.ParseBool(dfv.GetInput("excludeType"), false), this.P, "insert");
+                            postData = ODataLiterals.Y("",link,"",Context.GetInput("schemanamespace") , Context.GetInput("entityname") , this.Properties, ODataVersion, DateFormat, DateTimeFormat, DateTimeOffsetFormat, AL.ParseBool(Context.GetInput("excludeType"), false), this.ConvertToTimezone, "insert");
                         }
                     }
 
@@ -391,13 +391,13 @@ namespace ceo190K {
                         request.SetHeader("x-http-method",method);
                         SendRequest(url,postData,request,null,"POST",false,"id");
                     }
-                    dfv.SetOutput("success","true");
-                    dfv.SetOutput("id",dfv.GetInput("id"));
-                    dfv.Publish();
+                    Context.SetOutput("success","true");
+                    Context.SetOutput("id",Context.GetInput("id"));
+                    Context.Publish();
                 }
                 public void Delete(string method) {
-                    SetCharset(dfv.GetInput("charset"));
-                    HttpRequestSettings request = new HttpRequestSettings(dfv.Input());
+                    SetCharset(Context.GetInput("charset"));
+                    HttpRequestSettings request = new HttpRequestSettings(Context.Input());
 
                     string url = "";
                     if(AL.IsNullOrEmpty(method)) {
@@ -405,14 +405,14 @@ namespace ceo190K {
                     }else{
                         method = method.ToUpper();
                     }
-                    if(!AL.IsNullOrEmpty(dfv.GetInput("id"))) {
-                        url = ValidateUrl(dfv.GetInput("id"));
+                    if(!AL.IsNullOrEmpty(Context.GetInput("id"))) {
+                        url = ValidateUrl(Context.GetInput("id"));
                     }else{
                         throw new WrappedOperationException("You must specify the id in order to perform a delete operation.");
                     }
 
-                    if(!AL.IsNullOrEmpty(dfv.GetInput("customurlparams"))) {
-                        url = url + "?" + dfv.GetInput("customurlparams");
+                    if(!AL.IsNullOrEmpty(Context.GetInput("customurlparams"))) {
+                        url = url + "?" + Context.GetInput("customurlparams");
                     }
 
                     this.AddRequestDigest(request,url);
@@ -420,12 +420,12 @@ namespace ceo190K {
                     AddVersionHeaders(request);
 
                     bool useEtags = true;
-                    if(!AL.IsNullOrEmpty(dfv.GetInput("useetags"))) {
-                        useEtags = YesNoSetting.Parse(dfv.GetInput("useetags"));
+                    if(!AL.IsNullOrEmpty(Context.GetInput("useetags"))) {
+                        useEtags = YesNoSetting.Parse(Context.GetInput("useetags"));
                     }
                     if(useEtags) {
-                        if(!AL.IsNullOrEmpty(dfv.GetInput("etag"))) {
-                            request.SetHeader("If-Match",dfv.GetInput("etag"));
+                        if(!AL.IsNullOrEmpty(Context.GetInput("etag"))) {
+                            request.SetHeader("If-Match",Context.GetInput("etag"));
                         }else{
                             request.SetHeader("If-Match","*");
                         }
@@ -441,33 +441,33 @@ namespace ceo190K {
                     }
                 }
                 public void Batch() {
-                    HttpRequestSettings request = new HttpRequestSettings(dfv.Input());
+                    HttpRequestSettings request = new HttpRequestSettings(Context.Input());
 
                     string url = "";
-                    if(!AL.IsNullOrEmpty(J)) {
-                        url = J + (J.EndsWith("/") ? "" : "/") + "$batch";
+                    if(!AL.IsNullOrEmpty(ServiceRoot)) {
+                        url = ServiceRoot + (ServiceRoot.EndsWith("/") ? "" : "/") + "$batch";
                     }else{
-                        url = dfv.GetInput("url") + (dfv.GetInput("url").EndsWith("/") ? "" : "/") + "$batch";
+                        url = Context.GetInput("url") + (Context.GetInput("url").EndsWith("/") ? "" : "/") + "$batch";
                     }
 
-                    if(!AL.IsNullOrEmpty(dfv.GetInput("customurlparams"))) {
-                        url = url + "?" + dfv.GetInput("customurlparams");
+                    if(!AL.IsNullOrEmpty(Context.GetInput("customurlparams"))) {
+                        url = url + "?" + Context.GetInput("customurlparams");
                     }
 
                     bool continueOnError = false;
-                    if(!AL.IsNullOrEmpty(dfv.GetInput("continueonerror"))) {
-                        continueOnError = AL.ParseBool(dfv.GetInput("continueonerror"),false);
+                    if(!AL.IsNullOrEmpty(Context.GetInput("continueonerror"))) {
+                        continueOnError = AL.ParseBool(Context.GetInput("continueonerror"),false);
                     }
 
                     AddVersionHeaders(request);
 
-                    if(dga >= 4 && continueOnError) {
+                    if(ODataVersion >= 4 && continueOnError) {
                         request.SetHeader("Prefer","odata.continue-on-error=\"true\"");
                     }
 
-                    string postData = dfv.GetInput("postdata");
+                    string postData = Context.GetInput("postdata");
 
-                    string batchId = dfv.GetInput("batchid");
+                    string batchId = Context.GetInput("batchid");
                     request.SetContentType("multipart/mixed; boundary=batch_" + batchId);
 
                     SentRequest response = SendRequest(url,postData,request,null,"POST",true,"");
@@ -498,19 +498,19 @@ namespace ceo190K {
                     }
 
                     for(int index = 0; index < contents.Size(); index++) {
-                        ODataResponseReader reader = new ODataResponseReader(dfv);
+                        ODataResponseReader reader = new ODataResponseReader(Context);
                         reader.SetFormat(format);
                         string content = (string)contents.Get(index);
                         string error = ResponseErrors.l(content,format,"","", AL.JoinPaths(ODataErrorPaths.r), AL.JoinPaths(ODataErrorPaths.g), null);
 
                         if(!AL.IsNullOrEmpty(error) && continueOnError) {
-                            dfv.SetOutput("error_message",error);
-                            dfv.Publish();
+                            Context.SetOutput("error_message",error);
+                            Context.Publish();
                         } else if (!AL.IsNullOrEmpty(error)) {
                             throw new WrappedOperationException(error);
                         } else if (AL.IsNullOrEmpty(content) || content.Equals("\r\n")) {
-                            dfv.SetOutput("success", "true");
-                            dfv.Publish();
+                            Context.SetOutput("success", "true");
+                            Context.Publish();
                         } else {
                             reader.Y = true;
                             reader.ac(content);
@@ -519,22 +519,22 @@ namespace ceo190K {
                     }
                 }
                 public void Invoke(string url) {
-                    SetCharset(dfv.GetInput("charset"));
-                    HttpRequestSettings request = new HttpRequestSettings(dfv.Input());
+                    SetCharset(Context.GetInput("charset"));
+                    HttpRequestSettings request = new HttpRequestSettings(Context.Input());
 
-                    string method = dfv.GetInput("");
-                    ODataResponseReader reader = new ODataResponseReader(dfv);
+                    string method = Context.GetInput("");
+                    ODataResponseReader reader = new ODataResponseReader(Context);
 
                     AddVersionHeaders(request);
 
                     url = AL.Replace(url,"&apos;","'");
 
-                    string postData = dfv.GetInput("postdata");
+                    string postData = Context.GetInput("postdata");
                     if(AL.IsNullOrEmpty(postData)) {
                         postData = "";
                     }
 
-                    if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
+                    if(Format.Equals("ATOM") || Format.Equals("XML")) {
                         request.SetContentType("application/atom+xml");
                     }else{
                         request.SetContentType("application/json");
@@ -542,12 +542,12 @@ namespace ceo190K {
                     SendRequest(url,postData,request,reader,method,false,"");
                 }
                 public void GetLinks(string url, string navigation) {
-                    HttpRequestSettings request = new HttpRequestSettings(dfv.Input());
+                    HttpRequestSettings request = new HttpRequestSettings(Context.Input());
                     if(!url.EndsWith("/")) {
                         url = url + "/";
                     }
                     string linksUrl = url + "$links/" + navigation;
-                    if(dga >= 4) {
+                    if(ODataVersion >= 4) {
                         linksUrl = url + navigation + "/$ref/";
                     }
                     SentRequest response = SendRequest(linksUrl,"",request,null,"GET",true,"");
@@ -558,7 +558,7 @@ namespace ceo190K {
                     OrderedNameMap columns = new OrderedNameMap();
 
                     if(contentType.Contains("json")) {
-                        JsonRowReader jsonReader = new JsonRowReader(dfv);
+                        JsonRowReader jsonReader = new JsonRowReader(Context);
                         repeatPaths.Add("/json");
                         repeatPaths.Add("/json/value");
                         columns.Put("/json/url","uri");
@@ -573,7 +573,7 @@ namespace ceo190K {
                         jsonReader.N(response.F);
                         jsonReader.x();
                     }else if(contentType.Contains("xml")) {
-                        XmlRowReader xmlReader = new XmlRowReader(dfv);
+                        XmlRowReader xmlReader = new XmlRowReader(Context);
                         repeatPaths.Add("/uri");
                         repeatPaths.Add("/links/uri");
                         repeatPaths.Add("/feed/ref");
@@ -593,32 +593,32 @@ namespace ceo190K {
                     }
                 }
                 public void AddLink(string url, string target, string navigation) {
-                    SetCharset(dfv.GetInput("charset"));
-                    HttpRequestSettings request = new HttpRequestSettings(dfv.Input());
+                    SetCharset(Context.GetInput("charset"));
+                    HttpRequestSettings request = new HttpRequestSettings(Context.Input());
 
                     request.SetContentType("application/xml");
                     string linksUrl = url + "$links/" + navigation;
-                    if(dga >= 4) {
+                    if(ODataVersion >= 4) {
                         linksUrl = url + navigation + "/$ref/";
                     }
 
                     string method = "POST";
-                    if(!AL.IsNullOrEmpty(dfv.GetInput("method"))) {
-                        method = dfv.GetInput("method");
+                    if(!AL.IsNullOrEmpty(Context.GetInput("method"))) {
+                        method = Context.GetInput("method");
                     }
 
-                    dfx = dfv.GetInput("format").ToLower();
+                    Format = Context.GetInput("format").ToLower();
                     string body = "";
-                    if(dfx.Contains("json")) {
+                    if(Format.Contains("json")) {
                         request.SetContentType("application/json");
-                        if(dga < 4) {
+                        if(ODataVersion < 4) {
                             body = "{ \"url\": \"" + target + "\" }";
                         }else{
                             body = "{ \"@odata.id\": \"" + target + "\" }";
                         }
-                    }else if(dfx.Contains("xml")) {
+                    }else if(Format.Contains("xml")) {
                         request.SetContentType("application/xml");
-                        if(dga < 4) {
+                        if(ODataVersion < 4) {
                             body = "<uri xmlns=\"http://schemas.microsoft.com/ado/2007/08/dataservices\">" + target + "</uri>";
                         }else{
                             body = "<ref xmlns=\"http://docs.oasis-open.org/odata/ns/metadata\" id=\"" + target + "\"/>";
@@ -627,15 +627,15 @@ namespace ceo190K {
                     SendRequest(linksUrl,body,request,null,method,false,"");
                 }
                 public void DeleteLink(string url, string target) {
-                    SetCharset(dfv.GetInput("charset"));
-                    HttpRequestSettings request = new HttpRequestSettings(dfv.Input());
+                    SetCharset(Context.GetInput("charset"));
+                    HttpRequestSettings request = new HttpRequestSettings(Context.Input());
 
                     if(!url.EndsWith("/")) {
                         url = url + "/";
                     }
                     string linksUrl = url + "$links/" + target;
-                    if(dga >= 4) {
-                        linksUrl = url + dfv.GetInput("destinationentityset") + "/$ref" + (AL.IsNullOrEmpty(target)?"":"?$id=" + target);
+                    if(ODataVersion >= 4) {
+                        linksUrl = url + Context.GetInput("destinationentityset") + "/$ref" + (AL.IsNullOrEmpty(target)?"":"?$id=" + target);
                     }
                     request.SetUrl(linksUrl);
                     SendRequest(linksUrl,"",request,null,"DELETE",false,"");
@@ -656,30 +656,30 @@ namespace ceo190K {
 
                     if(mode.Equals("metadata")) {
                         result = url + "$metadata";
-                        if(!AL.IsNullOrEmpty(dfv.GetInput("customurlparams"))) {
-                            result = result + "?" + dfv.GetInput("customurlparams");
+                        if(!AL.IsNullOrEmpty(Context.GetInput("customurlparams"))) {
+                            result = result + "?" + Context.GetInput("customurlparams");
                         }
                     }else if(mode.Equals("insert")) {
-                        result = url + AL.EscapeUrl(dfv.GetInput("entityset"));
-                        if(!AL.IsNullOrEmpty(dfv.GetInput("customurlparams"))) {
-                            result = result + "?" + dfv.GetInput("customurlparams");
+                        result = url + AL.EscapeUrl(Context.GetInput("entityset"));
+                        if(!AL.IsNullOrEmpty(Context.GetInput("customurlparams"))) {
+                            result = result + "?" + Context.GetInput("customurlparams");
                         }
                     }else if(mode.Equals("search") || mode.Equals("id") || mode.Equals("entityhref")) {
-                        if(!AL.IsNullOrEmpty(dfv.GetInput("directurl"))) {
-                            return ValidateUrl(dfv.GetInput("directurl"));
+                        if(!AL.IsNullOrEmpty(Context.GetInput("directurl"))) {
+                            return ValidateUrl(Context.GetInput("directurl"));
                         }
                         string query = "";
                         string expand = "";
 
-                        if(!AL.IsNullOrEmpty(dfv.GetInput("expand"))) {
-                            expand = dfv.GetInput("expand");
+                        if(!AL.IsNullOrEmpty(Context.GetInput("expand"))) {
+                            expand = Context.GetInput("expand");
                             if(expand.StartsWith("Inline")) {
                                 expand = StringHelpers.Substring(expand,6,expand.Length);
                                 expand = AL.Replace(expand,",Inline","");
                             }
                         }
 
-                        string count = dfv.GetInput("count");
+                        string count = Context.GetInput("count");
 
                         if(mode.Equals("id")) {
                             query = url + "?";
@@ -687,10 +687,10 @@ namespace ceo190K {
                             if(mode.Equals("entityhref")) {
                                 query = url;
                             }else{
-                                if(AL.IsNullOrEmpty(dfv.GetInput("entityset"))) {
+                                if(AL.IsNullOrEmpty(Context.GetInput("entityset"))) {
                                     throw new WrappedOperationException("Either specify a directurl, or enter the entityset and url to the Odata services file.");
                                 }
-                                query = url + AL.EscapeUrl(dfv.GetInput("entityset"));
+                                query = url + AL.EscapeUrl(Context.GetInput("entityset"));
                             }
                             if(!AL.IsNullOrEmpty(count) && count.ToLower().Equals("countonly")) {
                                 query = query + "/$count?";
@@ -698,34 +698,34 @@ namespace ceo190K {
                                 query = query + "?";
                             }
                             if(!AL.IsNullOrEmpty(count) && count.ToLower().Equals("inlinecount")) {
-                                if(dga >= 4) {
+                                if(ODataVersion >= 4) {
                                     query = query + "$count=true&";
                                 }else{
                                     query = query + "$inlinecount=allpages&";
                                 }
                             }
-                            if(!AL.IsNullOrEmpty(dfv.GetInput("apply"))) {
-                                query = query + "$apply=" + dfv.GetInput("apply") + "&";
+                            if(!AL.IsNullOrEmpty(Context.GetInput("apply"))) {
+                                query = query + "$apply=" + Context.GetInput("apply") + "&";
                             }
-                            if(!AL.IsNullOrEmpty(dfv.GetInput("select"))) {
-                                if(dfv.GetInput("select").Length < AL.ParseInt(dfv.GetInput("maxselectlength"),1000)) {
-                                    query = query + "$select=" + AL.EscapeUrl(AL.Replace(dfv.GetInput("select")," ","")) + "&";
+                            if(!AL.IsNullOrEmpty(Context.GetInput("select"))) {
+                                if(Context.GetInput("select").Length < AL.ParseInt(Context.GetInput("maxselectlength"),1000)) {
+                                    query = query + "$select=" + AL.EscapeUrl(AL.Replace(Context.GetInput("select")," ","")) + "&";
                                 }
                             }
-                            if(!AL.IsNullOrEmpty(dfv.GetInput("filter"))) {
-                                query = query + "$filter=" + AL.EscapeUrl(dfv.GetInput("filter")) + "&";
+                            if(!AL.IsNullOrEmpty(Context.GetInput("filter"))) {
+                                query = query + "$filter=" + AL.EscapeUrl(Context.GetInput("filter")) + "&";
                             }
 
-                            if(!AL.IsNullOrEmpty(dfv.GetInput("orderby")) && !count.ToLower().Equals("countonly")) {
-                                query = query + "$orderby=" + AL.EscapeUrl(dfv.GetInput("orderby")) + "&";
+                            if(!AL.IsNullOrEmpty(Context.GetInput("orderby")) && !count.ToLower().Equals("countonly")) {
+                                query = query + "$orderby=" + AL.EscapeUrl(Context.GetInput("orderby")) + "&";
                             }
 
-                            if(!AL.IsNullOrEmpty(dfv.GetInput("skip")) && !count.ToLower().Equals("countonly")) {
-                                query = query + "$skip=" + AL.EscapeUrl(AL.Replace(dfv.GetInput("skip")," ","")) + "&";
+                            if(!AL.IsNullOrEmpty(Context.GetInput("skip")) && !count.ToLower().Equals("countonly")) {
+                                query = query + "$skip=" + AL.EscapeUrl(AL.Replace(Context.GetInput("skip")," ","")) + "&";
                             }
 
-                            if(!AL.IsNullOrEmpty(dfv.GetInput("top")) && !count.ToLower().Equals("countonly")) {
-                                query = query + "$top=" + AL.EscapeUrl(AL.Replace(dfv.GetInput("top")," ","")) + "&";
+                            if(!AL.IsNullOrEmpty(Context.GetInput("top")) && !count.ToLower().Equals("countonly")) {
+                                query = query + "$top=" + AL.EscapeUrl(AL.Replace(Context.GetInput("top")," ","")) + "&";
                             }
                         }
 
@@ -733,20 +733,20 @@ namespace ceo190K {
                             query = query + "$expand=" + AL.EscapeUrl(expand) + "&";
                         }
 
-                        if(!AL.IsNullOrEmpty(dfv.GetInput("customqueryoptions"))) {
-                            string options = dfv.GetInput("customqueryoptions");
+                        if(!AL.IsNullOrEmpty(Context.GetInput("customqueryoptions"))) {
+                            string options = Context.GetInput("customqueryoptions");
                             if(options.StartsWith("&")) {
                                 options = StringHelpers.Substring(options,1,options.Length - 1);
                             }
                             query = query + options;
                         }
 
-                        if(!AL.IsNullOrEmpty(dfv.GetInput("customurlparams"))) {
-                            query = query + dfv.GetInput("customurlparams");
+                        if(!AL.IsNullOrEmpty(Context.GetInput("customurlparams"))) {
+                            query = query + Context.GetInput("customurlparams");
                         }
 
-                        if(!AL.IsNullOrEmpty(dfv.GetInput("skiptoken"))) {
-                            query = query + dfv.GetInput("skiptoken");
+                        if(!AL.IsNullOrEmpty(Context.GetInput("skiptoken"))) {
+                            query = query + Context.GetInput("skiptoken");
                         }
 
                         if(query.EndsWith("&")) {
@@ -759,7 +759,7 @@ namespace ceo190K {
                     return result;
                 }
                 private void AddRequestDigest(HttpRequestSettings request, string url) {
-                    if(AL.ParseBool(dfv.GetInput("usesponlineauth"), false) && url.IndexOf("/_api/") > -1) {
+                    if(AL.ParseBool(Context.GetInput("usesponlineauth"), false) && url.IndexOf("/_api/") > -1) {
                         url = StringHelpers.Substring(url,0,url.IndexOf("/_api/") + 6);
                         string originalUrl = request.sz();
                         request.SetUrl(url + "contextinfo");
@@ -780,15 +780,15 @@ namespace ceo190K {
                     HttpExchange http = null;
                     ResponseStreamHandler handler = null;
                     try {
-                        if(!AL.IsNullOrEmpty(dfv.GetInput("token")) || !AL.IsNullOrEmpty(dfv.GetInput("oauthaccesstoken"))) {
-                            OperationItem settings = dfv.NewItem();
-                            AL.CopyAttributes(dfv.Input(),settings,false);
+                        if(!AL.IsNullOrEmpty(Context.GetInput("token")) || !AL.IsNullOrEmpty(Context.GetInput("oauthaccesstoken"))) {
+                            OperationItem settings = Context.NewItem();
+                            AL.CopyAttributes(Context.Input(),settings,false);
                             OAuthSigner.I(settings);
                             OAuthRequestSettings oauth = OAuthRequestSettings.jk(settings);
-                            oauth.jN(dfv);
+                            oauth.jN(Context);
                             request.SetHeader("Authorization",OAuthSigner.V(oauth,"POST",url));
                             if (method.Equals("GET")) {
-                                bool lowerCase = AL.ParseBool(dfv.GetInput("UseLowerCaseForBearerToken"), false);
+                                bool lowerCase = AL.ParseBool(Context.GetInput("UseLowerCaseForBearerToken"), false);
                                 string authorization = OAuthSigner.V(oauth,"GET",url);
                                 if (lowerCase && authorization.StartsWith("Bearer")) {
                                     authorization = "b" + StringHelpers.Substring(authorization,1);
@@ -801,22 +801,22 @@ namespace ceo190K {
                         http.SetBody(body);
 
                         if(reader != null) {
-                            if(AL.ParseBool(dfv.GetInput("addHeadersToOutput"),false)) {
+                            if(AL.ParseBool(Context.GetInput("addHeadersToOutput"),false)) {
                                 reader.aO(true);
                                 reader.ae(http);
                                 reader.gz(url);
                             }
-                            handler = new ResponseStreamHandler(reader,http,dfv.GetInput("requireheader"));
-                            handler.x(dfw);
+                            handler = new ResponseStreamHandler(reader,http,Context.GetInput("requireheader"));
+                            handler.x(Charset);
                         }
 
-                        string count = dfv.GetInput("count");
+                        string count = Context.GetInput("count");
                         if(!AL.IsNullOrEmpty(count) && count.ToLower().Equals("countonly")) {
                             HttpRequestRunner client = new HttpRequestRunner();
                             result.g = client.T(http,method);
                         }else if(readText) {
                             HttpRequestRunner client = new HttpRequestRunner();
-                            result.F = client.B(http,method,dfv.GetInput("charset"));
+                            result.F = client.B(http,method,Context.GetInput("charset"));
                         }else{
                             http.SendToListener(method);
                         }
@@ -824,8 +824,8 @@ namespace ceo190K {
                         if(http.W() == 404 && "id".Equals(mode)) { 
                             throw new EntityNotFoundException(AL.ErrorMessage(ex));
                         }
-                        for(int index = 0; index < dfv.CountInput("keynotfoundmessage"); index++) {
-                            string message = dfv.GetInputAt("keynotfoundmessage",index);
+                        for(int index = 0; index < Context.CountInput("keynotfoundmessage"); index++) {
+                            string message = Context.GetInputAt("keynotfoundmessage",index);
                             if(!AL.IsNullOrEmpty(message) && AL.Contains(AL.ErrorMessage(ex),message,true)) {
                                 throw new EntityNotFoundException(AL.ErrorMessage(ex));
                             }
@@ -850,7 +850,7 @@ namespace ceo190K {
                 }
                 private void SetCharset(string charset) {
                     if(!AL.IsNullOrEmpty(charset)) {
-                        dfw = charset;
+                        Charset = charset;
                     }
                 }
                 private string GetLink(OperationContext options) {
@@ -863,20 +863,20 @@ namespace ceo190K {
                     return link;
                 }
                 protected internal void A() {
-                    int nameCount = dfv.CountInput("propertyname");
-                    int valueCount = dfv.CountInput("propertyvalue");
-                    int typeCount = dfv.CountInput("propertytype");
+                    int nameCount = Context.CountInput("propertyname");
+                    int valueCount = Context.CountInput("propertyvalue");
+                    int typeCount = Context.CountInput("propertytype");
                     if(!(nameCount != valueCount || valueCount != typeCount)) {
                         for(int index = 0; index < nameCount; index++) {
                             ODataColumn property = new ODataColumn();
-                            string name = dfv.GetInputAt("propertyname",index);
-                            string type = dfv.GetInputAt("propertytype",index);
-                            property.k = dfv.GetInputAt("propertyvalue",index);
+                            string name = Context.GetInputAt("propertyname",index);
+                            string type = Context.GetInputAt("propertytype",index);
+                            property.k = Context.GetInputAt("propertyvalue",index);
                             
                             if(type.IndexOf("#Collection(") == 0) {
                                 property.f = name;
                                 property.h = type;
-                                u.Put(property.f,property);
+                                Properties.Put(property.f,property);
                             }else if (type.IndexOf("Edm.") != 0 && name.IndexOf('.') > 0) {
                                 string[] typeParts = AL.Split(type,true,'|');
                                 string[] nameParts = AL.Split(name,true,'.');
@@ -884,14 +884,14 @@ namespace ceo190K {
                                 ODataColumn parent = null;
                                 for(int level = 0; level < depth - 1; level++) {
                                     string part = nameParts [ level ];
-                                    if(parent == null && u.ContainsKey(part)) {
-                                        parent = u.Get(part);
+                                    if(parent == null && Properties.ContainsKey(part)) {
+                                        parent = Properties.Get(part);
                                     }else if(parent == null) {
                                         parent = new ODataColumn();
                                         parent.f = part;
                                         parent.h = typeParts [ level ];
                                         parent.T = new TypedHashtable<string,ODataColumn>();
-                                        u.Put(parent.f,parent);
+                                        Properties.Put(parent.f,parent);
                                     }else{
                                         if(parent.T.ContainsKey(part)) {
                                             parent = parent.T.Get(part);
@@ -916,17 +916,17 @@ namespace ceo190K {
                                     parent.T.Put(property.f,property);
                                 }
                             }else if(type.IndexOf("Edm.") != 0 && type.IndexOf("Edm.") > -1) {
-                                if(dfx.Equals("JSON")) {
-                                    property.k = dfv.GetInputAt("propertyvalue",index);
+                                if(Format.Equals("JSON")) {
+                                    property.k = Context.GetInputAt("propertyvalue",index);
                                 }
                                 property.f = name;
                                 property.h = StringHelpers.Substring(type,0,type.IndexOf(".Edm."));
                                 property.S = true;
-                                u.Put(property.f,property);
+                                Properties.Put(property.f,property);
                             }else{
-                                property.f = dfv.GetInputAt("propertyname",index);
-                                property.h = dfv.GetInputAt("propertytype",index);
-                                u.Put(property.f,property);
+                                property.f = Context.GetInputAt("propertyname",index);
+                                property.h = Context.GetInputAt("propertytype",index);
+                                Properties.Put(property.f,property);
                             }
                         }
                     }else{
@@ -940,33 +940,33 @@ namespace ceo190K {
                     }
                 }
                 private void AddAcceptHeader(HttpRequestSettings request) {
-                    if(AL.ParseBool(dfv.GetInput("appendAcceptHeader"),true)) {
-                        if(dfx.Equals("ATOM") || dfx.Equals("XML")) {
+                    if(AL.ParseBool(Context.GetInput("appendAcceptHeader"),true)) {
+                        if(Format.Equals("ATOM") || Format.Equals("XML")) {
                             request.SetHeader("accept","application/atom+xml,application/atomsvc+xml,application/xml");
-                        }else if(dfx.Equals("JSON") && dga >= 4) {
-                            request.SetHeader("accept","application/json" + (dgc ? ";odata.metadata=full" : ""));
-                        } else if(dfx.Equals("JSON")) {
-                            request.SetHeader("accept","application/json" + (dgc ? ";odata=verbose" : ""));
+                        }else if(Format.Equals("JSON") && ODataVersion >= 4) {
+                            request.SetHeader("accept","application/json" + (UseIdUrl ? ";odata.metadata=full" : ""));
+                        } else if(Format.Equals("JSON")) {
+                            request.SetHeader("accept","application/json" + (UseIdUrl ? ";odata=verbose" : ""));
                         }
                     }
                 }
                 private void AddVersionHeaders(HttpRequestSettings request) {
-                    if(dga >= 4) {
+                    if(ODataVersion >= 4) {
                         request.SetHeader("OData-MaxVersion","4.0");
-                    }else if(dga >= 2 && dga < 4) {
-                        request.SetHeader("MaxDataServiceVersion",VersionHeaderValue(dga));
-                        request.SetHeader("MinDataServiceVersion",VersionHeaderValue(dga));
+                    }else if(ODataVersion >= 2 && ODataVersion < 4) {
+                        request.SetHeader("MaxDataServiceVersion",VersionHeaderValue(ODataVersion));
+                        request.SetHeader("MinDataServiceVersion",VersionHeaderValue(ODataVersion));
                     }
                 }
                 public string VersionHeaderValue(double version) {
                     string result = "4.0";
                     if(version >= 4) {
                         result = "4.0";
-                    }else if(dga >= 3 && dga < 4) {
+                    }else if(ODataVersion >= 3 && ODataVersion < 4) {
                         result = "3.0";
-                    }else if(dga >= 2 && dga < 3) {
+                    }else if(ODataVersion >= 2 && ODataVersion < 3) {
                         result = "2.0";
-                    }else if(dga >= 1) {
+                    }else if(ODataVersion >= 1) {
                         result = "1.0";
                     }else{
                         result = "auto";
@@ -980,23 +980,23 @@ namespace ceo190K {
                             version = StringHelpers.Substring(version,0,version.IndexOf(';'));
                         }
                         if(StringHelpers.EqualsIgnoreCase(version,"auto")) {
-                            dga = -1d;
+                            ODataVersion = -1d;
                         }else{
-                            dga = AL.ParseRounded(version,3,CultureInfo.GetCultureInfo("en-US"));
+                            ODataVersion = AL.ParseRounded(version,3,CultureInfo.GetCultureInfo("en-US"));
                         }
-                        Log(8, "Detected ODataVersion set to: " + (dga == -1 ? "Auto" : dga.ToString()));
+                        Log(8, "Detected ODataVersion set to: " + (ODataVersion == -1 ? "Auto" : ODataVersion.ToString()));
                     }
                 }
                 public void SetFormat(string format) {
                     if(format.ToUpper().Equals("JSON") || format.ToUpper().Equals("XML")) {
-                        dfx = format;
+                        Format = format;
                     }else if(format.Equals("ATOM")) {
-                        dfx = "XML";
+                        Format = "XML";
                     }
                 }
                 protected internal void Log(int level, string message) {
-                    if(!AL.IsNullOrEmpty(dfv.GetInput("logfile")) && !AL.IsNullOrEmpty(dfv.GetInput("verbosity")) && AL.ParseInt(dfv.GetInput("verbosity"),1) >= level) {
-                        LogFile.Open(dfv.GetInput("logfile")).Write(AL.ParseInt(dfv.GetInput("verbosity"),1),message);
+                    if(!AL.IsNullOrEmpty(Context.GetInput("logfile")) && !AL.IsNullOrEmpty(Context.GetInput("verbosity")) && AL.ParseInt(Context.GetInput("verbosity"),1) >= level) {
+                        LogFile.Open(Context.GetInput("logfile")).Write(AL.ParseInt(Context.GetInput("verbosity"),1),message);
                     }
                 }
             }

@@ -51,7 +51,7 @@ namespace ceo190K {
 		private bool outputEntities = true;
 
 		public TablesFeedReader(OperationContext reader) {
-			dfv = reader;
+			Context = reader;
 			xmlParser = new XmlEventReader();
 			xmlParser.L(this);
 			xmlParser.Q(false);
@@ -81,15 +81,15 @@ namespace ceo190K {
 			// else is kept verbatim, and te() then records an error.
 			bool p = AL.IsNullOrEmpty(contentType) || !contentType.ToLower().Contains("json");
 			if (!p) {
-				dfx = "JSON";
+				Format = "JSON";
 			} else {
 				// Unlike the json test, this check is case sensitive, so "XML" alone is kept as
 				// the raw type.
 				p = AL.IsNullOrEmpty(contentType) || !contentType.Contains("xml") && !contentType.Contains("atom");
 				if (!p) {
-					dfx = "XML";
+					Format = "XML";
 				} else {
-					dfx = contentType;
+					Format = contentType;
 				}
 			}
 		}
@@ -128,12 +128,12 @@ namespace ceo190K {
 			// failure.
 			bool p = !(lastError == null);
 			if (!p) {
-				p = !dfx.Equals("JSON");
+				p = !Format.Equals("JSON");
 				if (!p) {
 					jsonParser.j(buffer, offset, length);
 					jsonParser.h();
 				} else {
-					p = !dfx.Equals("XML");
+					p = !Format.Equals("XML");
 					if (!p) {
 						// Inside a feed or entry the raw chunk is also kept, so I() can return the
 						// markup text.
@@ -159,7 +159,7 @@ namespace ceo190K {
 						string code = "500";
 						string message = "Invalid markup. Expected xml or json, but instead found [{0}].";
 						object[] args = new object[1] {
-							dfx
+							Format
 						};
 						reader.lastError = OperationErrors.Create(code, message, args);
 					}
@@ -281,7 +281,7 @@ namespace ceo190K {
 					SetValue("name", entities.j(index).G);
 					SetValue("title", entities.j(index).N);
 					SetValue("kind", entities.j(index).O);
-					SetValue("contenttype", dfx);
+					SetValue("contenttype", Format);
 					OrderedNameMap headers = null, cookies = null;
 					if (bulkMode) {
 						headers = contentStream.ResponseHeaders();
@@ -339,12 +339,12 @@ namespace ceo190K {
 		public void Y(string url, string contentType) {
 			// Content type decides the format here, with xml the default for anything not json.
 			if (!AL.IsNullOrEmpty(contentType) && contentType.ToLower().Contains("json")) {
-				dfx = "JSON";
+				Format = "JSON";
 			} else {
-				dfx = "XML";
+				Format = "XML";
 			}
-			if (dfx.Equals("XML")) {
-				XmlItemReader reader = new XmlItemReader(dfv);
+			if (Format.Equals("XML")) {
+				XmlItemReader reader = new XmlItemReader(Context);
 				OrderedNameMap paths = new OrderedNameMap();
 				paths.Put("/feed/title", "name");
 				reader.P(paths, "/feed", false);
@@ -352,11 +352,11 @@ namespace ceo190K {
 				SimpleList<OperationItem> rows = reader.Y();
 				currentEntity = new FeedTableEntry();
 				// Without a feed title, the name falls back to the text after the last '/' of J.
-				currentEntity.G = rows.Size() == 0 ? StringHelpers.Substring(J,
-					J.LastIndexOf('/') + 1) : rows.Get(0).GetAttribute("name");
+				currentEntity.G = rows.Size() == 0 ? StringHelpers.Substring(ServiceRoot,
+					ServiceRoot.LastIndexOf('/') + 1) : rows.Get(0).GetAttribute("name");
 				// One trailing slash is dropped so the href matches the form of parsed entity
 				// hrefs for the duplicate check in U().
-				currentEntity.P = J.EndsWith("/") ? StringHelpers.Substring(J, 0, J.Length - 1) : J;
+				currentEntity.P = ServiceRoot.EndsWith("/") ? StringHelpers.Substring(ServiceRoot, 0, ServiceRoot.Length - 1) : ServiceRoot;
 				currentEntity.O = documentKind == 2 ? "Singleton" : "EntitySet";
 			} else {
 				throw new OperationException("OdataTablesReader", "JSON format is not supported for reading table data from feed.");
@@ -499,7 +499,7 @@ namespace ceo190K {
 						// kept as is.
 						p = href.StartsWith("http");
 						if (!p) {
-							href = J + href;
+							href = ServiceRoot + href;
 						}
 						entity.P = href;
 						entity.G = xmlParser.B("name");
@@ -632,7 +632,7 @@ namespace ceo190K {
 									string url = AL.JsonUnescape(this.textBuffer, true);
 									p = url.StartsWith("http");
 									if (!p) {
-										url = J + url;
+										url = ServiceRoot + url;
 									}
 									entity.P = AL.JsonUnescape(url, true);
 								}
@@ -646,7 +646,7 @@ namespace ceo190K {
 					if (!p) {
 						FeedTableEntry entity = entities.W();
 						entity.G = AL.JsonUnescape(this.textBuffer, true);
-						entity.P = J + entity.G;
+						entity.P = ServiceRoot + entity.G;
 					}
 				}
 				// Array items did not add a path segment, so no segment is removed for them.
@@ -671,7 +671,7 @@ namespace ceo190K {
 				if (!p) {
 					// Values go through AL.DecodeXmlEntities before being stored in the row.
 					value = AL.DecodeXmlEntities(value);
-					dfv.SetOutput(key, value);
+					Context.SetOutput(key, value);
 				}
 			} catch (Exception e) {
 				lastError = e;
@@ -689,7 +689,7 @@ namespace ceo190K {
 				bool p = !(lastError == null);
 				if (!p) {
 					value = AL.DecodeXmlEntities(value);
-					dfv.SetOutputAt(key, value, position);
+					Context.SetOutputAt(key, value, position);
 				}
 			} catch (Exception e) {
 				lastError = e;
@@ -700,7 +700,7 @@ namespace ceo190K {
 			try {
 				bool p = !(lastError == null);
 				if (!p) {
-					dfv.Publish();
+					Context.Publish();
 				}
 			} catch (Exception e) {
 				lastError = e;
