@@ -3,10 +3,10 @@ using System;
 namespace ceo190K {
 	internal class CreateFolderOperation : EwsOperationBase, IOperation {
 		public void Run( OperationContext input ) {
-			O = input;
-			XmlItemReader output = new XmlItemReader( O );
+			Context = input;
+			XmlItemReader output = new XmlItemReader( Context );
 			OrderedNameMap mappings = new OrderedNameMap();
-			this.H();
+			this.CreateRequest();
 			string folderName, parentFolderName, parentFolderId, parentFolderXml, serverVersion;
 			HttpExchange request;
 			string response, contentType;
@@ -14,33 +14,33 @@ namespace ceo190K {
 			string folderIdPath;
 			bool flag = !AL.IsMacOS();
 			if ( !flag ) {
-				AL.UsePlatformHttpClient( O, null );
-				m.SetConfig( "UsePlatformHTTPClient=true" );
+				AL.UsePlatformHttpClient( Context, null );
+				Request.SetConfig( "UsePlatformHTTPClient=true" );
 			}
-			folderName = O.GetInput( "foldername" );
-			parentFolderName = O.GetInput( "parentfoldername" );
-			parentFolderId = O.GetInput( "parentfolderid" );
+			folderName = Context.GetInput( "foldername" );
+			parentFolderName = Context.GetInput( "parentfoldername" );
+			parentFolderId = Context.GetInput( "parentfolderid" );
 			parentFolderXml = "";
 			// A parent folder id takes precedence over a parent folder name. The name is
 			// lowercased before it is passed on. If neither is given, the request is rejected
 			// before anything is sent.
 			flag = AL.IsNullOrEmpty( parentFolderId );
 			if ( !flag ) {
-				parentFolderXml = this.C( parentFolderId, false, O.GetInput( "platform" ) );
+				parentFolderXml = this.C( parentFolderId, false, Context.GetInput( "platform" ) );
 			} else {
 				flag = AL.IsNullOrEmpty( parentFolderName );
 				if ( !flag ) {
-					parentFolderXml = this.C( parentFolderName.ToLower(), true, O.GetInput( "platform" ) );
+					parentFolderXml = this.C( parentFolderName.ToLower(), true, Context.GetInput( "platform" ) );
 				} else {
 					throw new OperationException( "ExchangeError", "ParentFolderName must be specified to create a new folder." );
 				}
 			}
 			// "Exchange_Online" maps to the "Exchange2013_SP1" schema version. Any other platform
 			// value is sent unchanged as the RequestServerVersion.
-			serverVersion = O.GetInput( "platform" ).Equals( "Exchange_Online" ) ? "Exchange2013_SP1" : O.GetInput( "platform" );
-			string impersonationHeader = this.Y( O.GetInput( "ImpersonationUser" ), O.GetInput( "ImpersonationType" ) );
+			serverVersion = Context.GetInput( "platform" ).Equals( "Exchange_Online" ) ? "Exchange2013_SP1" : Context.GetInput( "platform" );
+			string impersonationHeader = this.Y( Context.GetInput( "ImpersonationUser" ), Context.GetInput( "ImpersonationType" ) );
 			string foldersXml = BuildFolderXml( folderName );
-			request = new HttpExchange( m );
+			request = new HttpExchange( Request );
 			// Placeholder {4} holds the impersonation header and sits inside soap:Header.
 			// Placeholder {1} is the optional attribute text for the CreateFolder element.
 			string template = "<soap:Envelope xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\"\r\n               xmlns:xsd=\"http://www.w3.org/2001/XMLSchema\"\r\n               xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"\r\n               xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\"\r\n               xmlns=\"http://schemas.microsoft.com/exchange/services/2006/messages\">\r\n  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{4}  </soap:Header>\r\n  <soap:Body>\r\n    <CreateFolder {1} >\r\n      <ParentFolderId>\r\n{2}      </ParentFolderId>\r\n      <Folders>\r\n        {3}\r\n      </Folders>\r\n    </CreateFolder>\r\n  </soap:Body>\r\n</soap:Envelope>";
@@ -123,11 +123,11 @@ namespace ceo190K {
 			XmlPathBuilder xml = new XmlPathBuilder();
 			xml.WriteDeclaration( false );
 			string basePath = this.N( folderName );
-			for ( int index = 0; index < O.CountInput( "fieldname" ); index++ ) {
+			for ( int index = 0; index < Context.CountInput( "fieldname" ); index++ ) {
 				// "_Aggregate" is stripped from the name here, before the test below runs.
-				string fieldName = O.GetInputAt( "fieldname", index ).Replace( "_Aggregate", "" );
-				string otherXPath = O.GetInputAt( "fieldotherxpath", index );
-				string otherIndex = O.GetInputAt( "fieldotherindex", index );
+				string fieldName = Context.GetInputAt( "fieldname", index ).Replace( "_Aggregate", "" );
+				string otherXPath = Context.GetInputAt( "fieldotherxpath", index );
+				string otherIndex = Context.GetInputAt( "fieldotherindex", index );
 				// This is a substring test against the whole comma-joined list, not a comparison
 				// of list entries. Any field name contained in that text, including an empty name,
 				// is skipped here. Recurrence fields are not written directly; their values are
@@ -169,7 +169,7 @@ namespace ceo190K {
 					}
 					// {key} is dropped from the element path. The key value is written separately
 					// as an @Key attribute on the element just before the marker.
-					xml.Set( path.Replace( "{key}", "" ), O.GetInputAt( "fieldvalue", index ) );
+					xml.Set( path.Replace( "{key}", "" ), Context.GetInputAt( "fieldvalue", index ) );
 					flag = AL.IsNullOrEmpty( otherIndex );
 					if ( !flag ) {
 						flag = path.IndexOf( "{key}" ) <= -1;
@@ -205,21 +205,21 @@ namespace ceo190K {
 
 	internal class CreateItemOperation : EwsOperationBase, IOperation {
 		public void Run( OperationContext input ) {
-			O = input;
-			XmlItemReader output = new XmlItemReader( O );
+			Context = input;
+			XmlItemReader output = new XmlItemReader( Context );
 			OrderedNameMap mappings = new OrderedNameMap();
-			this.H();
+			this.CreateRequest();
 			string folderName, folderId, folderXml, serverVersion;
 			HttpExchange request;
 			string response, contentType, itemIdPath;
 			SimpleList < OperationItem > records;
 			bool flag = !AL.IsMacOS();
 			if ( !flag ) {
-				AL.UsePlatformHttpClient( O, null );
-				m.SetConfig( "UsePlatformHTTPClient=true" );
+				AL.UsePlatformHttpClient( Context, null );
+				Request.SetConfig( "UsePlatformHTTPClient=true" );
 			}
-			folderName = O.GetInput( "foldername" );
-			folderId = O.GetInput( "folderid" );
+			folderName = Context.GetInput( "foldername" );
+			folderId = Context.GetInput( "folderid" );
 			// An explicit folder id wins. Otherwise the folder name is sent as a distinguished
 			// folder id as given, with no validation.
 			if ( !AL.IsNullOrEmpty( folderId ) ) {
@@ -235,9 +235,9 @@ namespace ceo190K {
 				};
 				folderXml = AL.Format( distinguishedTemplate, idValues );
 			}
-			serverVersion = O.GetInput( "platform" ).Equals( "Exchange_Online" ) ? "Exchange2013_SP1" : O.GetInput( "platform" );
-			string impersonationHeader = this.Y( O.GetInput( "ImpersonationUser" ), O.GetInput( "ImpersonationType" ) );
-			string sendInvitations = O.GetInput( "sendmeetinginvitations" );
+			serverVersion = Context.GetInput( "platform" ).Equals( "Exchange_Online" ) ? "Exchange2013_SP1" : Context.GetInput( "platform" );
+			string impersonationHeader = this.Y( Context.GetInput( "ImpersonationUser" ), Context.GetInput( "ImpersonationType" ) );
+			string sendInvitations = Context.GetInput( "sendmeetinginvitations" );
 			string timeZoneHeader = "";
 			// For the Calendar folder, a time zone context is added using the local machine's
 			// standard zone name, so that item times are read in that zone.
@@ -254,10 +254,10 @@ namespace ceo190K {
 			// XML is built.
 			flag = !AL.EqualsIgnoreCase( folderName, "Calendar" ) && !AL.EqualsIgnoreCase( folderName, "Tasks" );
 			if ( !flag ) {
-				D( O, folderName );
+				D( Context, folderName );
 			}
 			string itemsXml = BuildItemXml( folderName );
-			request = new HttpExchange( m );
+			request = new HttpExchange( Request );
 			// Placeholders {4} and {5} are the impersonation and time zone headers, and both sit
 			// inside soap:Header.
 			request.SetBody(
@@ -334,10 +334,10 @@ namespace ceo190K {
 			SimpleList < string > usedPaths = new SimpleList < string >();
 			xml.WriteDeclaration( false );
 			string basePath = this.N( folderName );
-			for ( int index = 0; index < O.CountInput( "fieldname" ); index++ ) {
-				string fieldName = O.GetInputAt( "fieldname", index ).Replace( "_Aggregate", "" );
-				string otherXPath = O.GetInputAt( "fieldotherxpath", index );
-				string otherIndex = O.GetInputAt( "fieldotherindex", index );
+			for ( int index = 0; index < Context.CountInput( "fieldname" ); index++ ) {
+				string fieldName = Context.GetInputAt( "fieldname", index ).Replace( "_Aggregate", "" );
+				string otherXPath = Context.GetInputAt( "fieldotherxpath", index );
+				string otherIndex = Context.GetInputAt( "fieldotherindex", index );
 				// This is the same substring test as in the folder builder. An empty field name,
 				// or any fragment of "Recurrence_Type,Recurrence_Duration", skips the field.
 				bool flag = "Recurrence_Type,Recurrence_Duration".IndexOf( fieldName ) >= 0;
@@ -382,7 +382,7 @@ namespace ceo190K {
 						// counting from the bare path.
 						path = string.Concat( parts );
 					}
-					xml.Set( path.Replace( "{key}", "" ), O.GetInputAt( "fieldvalue", index ) );
+					xml.Set( path.Replace( "{key}", "" ), Context.GetInputAt( "fieldvalue", index ) );
 					usedPaths.Add( path );
 					flag = AL.IsNullOrEmpty( otherIndex );
 					if ( !flag ) {
@@ -472,11 +472,11 @@ namespace ceo190K {
 
 	internal class DeleteFolderOperation : EwsOperationBase, IOperation {
 		public void Run( OperationContext input ) {
-			O = input;
+			Context = input;
 			XmlItemReader output = new XmlItemReader( input );
 			output.o( "ews" );
 			OrderedNameMap mappings = new OrderedNameMap();
-			this.H();
+			this.CreateRequest();
 			string deleteType, folderName, folderId, serverVersion, contentType;
 			HttpExchange request;
 			string response;
@@ -484,14 +484,14 @@ namespace ceo190K {
 			bool flag = !AL.IsMacOS();
 			if ( !flag ) {
 				AL.UsePlatformHttpClient( input, null );
-				m.SetConfig( "UsePlatformHTTPClient=true" );
+				Request.SetConfig( "UsePlatformHTTPClient=true" );
 			}
 			// The delete type defaults to HardDelete when none is given.
-			deleteType = AL.DefaultIfEmpty( O.GetInput( "deletetype" ), "HardDelete" );
-			folderName = O.GetInput( "foldername" );
-			folderId = O.GetInput( "folderid" );
-			serverVersion = O.GetInput( "platform" ).Equals( "Exchange_Online" ) ? "Exchange2013_SP1" : O.GetInput( "platform" );
-			string impersonationHeader = this.Y( O.GetInput( "ImpersonationUser" ), O.GetInput( "ImpersonationType" ) );
+			deleteType = AL.DefaultIfEmpty( Context.GetInput( "deletetype" ), "HardDelete" );
+			folderName = Context.GetInput( "foldername" );
+			folderId = Context.GetInput( "folderid" );
+			serverVersion = Context.GetInput( "platform" ).Equals( "Exchange_Online" ) ? "Exchange2013_SP1" : Context.GetInput( "platform" );
+			string impersonationHeader = this.Y( Context.GetInput( "ImpersonationUser" ), Context.GetInput( "ImpersonationType" ) );
 			// This is a substring test against the joined list of distinguished names. Any
 			// fragment of that text, or an empty name, passes. A null folder name throws.
 			flag = "calendar,contacts,deleteditems,drafts,inbox,journal,notes,outbox,sentitems,tasks,msgfolderroot,root,junkemail,searchfolders,voicemail,recoverableitemsroot,recoverableitemsdeletions,recoverableitemsversions,recoverableitemspurges,archiveroot,archivemsgfolderroot,archivedeleteditems,archiveinbox,archiverecoverableitemsroot,archiverecoverableitemsdeletions,archiverecoverableitemsversions,archiverecoverableitemspurges,syncissues,conflicts,localfailures,serverfailures,recipientcache,quickcontacts,conversationhistory,todosearch,mycontacts,directory,imcontactlist,peopleconnect,favorites,publicfoldersroot,adminauditlogs".Contains( folderName.ToLower() );
@@ -500,7 +500,7 @@ namespace ceo190K {
 			}
 			// Only folderId is placed in the request. The folder name is used solely for the check
 			// above.
-			request = new HttpExchange( m );
+			request = new HttpExchange( Request );
 			request.SetBody(
 				AL.Format(
 					"<?xml version=\"1.0\" encoding=\"utf-8\"?><soap:Envelope xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"               xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\"               xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\">  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{3}  </soap:Header>\r\n  <soap:Body>    <m:DeleteFolder DeleteType=\"{1}\" >      <m:FolderIds>        <t:FolderId Id=\"{2}\"/>      </m:FolderIds>    </m:DeleteFolder>  </soap:Body></soap:Envelope>",

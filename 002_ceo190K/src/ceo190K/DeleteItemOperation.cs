@@ -1,36 +1,36 @@
 namespace ceo190K {
     internal class DeleteItemOperation : EwsOperationBase, IOperation {
         public void Run(OperationContext context) {
-            O = context;
+            Context = context;
             XmlItemReader parser = new XmlItemReader(context);
             parser.o("ews");
             OrderedNameMap mappings = new OrderedNameMap();
-            this.H();
+            this.CreateRequest();
             if (AL.IsMacOS()) {
                 AL.UsePlatformHttpClient(context, null);
-                m.SetConfig("UsePlatformHTTPClient=true");
+                Request.SetConfig("UsePlatformHTTPClient=true");
             }
-            string deleteType = AL.DefaultIfEmpty(O.GetInput("deletetype"), "HardDelete");
-            string folderName = O.GetInput("foldername");
+            string deleteType = AL.DefaultIfEmpty(Context.GetInput("deletetype"), "HardDelete");
+            string folderName = Context.GetInput("foldername");
             // The item id and change key are XML-escaped because they are placed inside attribute
             // values of the SOAP body built by plain string formatting.
-            string itemId = System.Security.SecurityElement.Escape(O.GetInput("itemid"));
-            string itemChangeKey = System.Security.SecurityElement.Escape(O.GetInput("itemchangekey"));
+            string itemId = System.Security.SecurityElement.Escape(Context.GetInput("itemid"));
+            string itemChangeKey = System.Security.SecurityElement.Escape(Context.GetInput("itemchangekey"));
             // "Exchange_Online" is not sent as a server version; it is replaced with
             // "Exchange2013_SP1", and any other platform value goes into RequestServerVersion
             // unchanged.
-            string platform = O.GetInput("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : O.GetInput("platform");
+            string platform = Context.GetInput("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : Context.GetInput("platform");
             // The attributes depend on the folder name, so this runs before the folder name
             // is validated.
             string deleteAttributes = BuildDeleteAttributes(folderName, deleteType);
-            string impersonationHeader = this.Y(O.GetInput("ImpersonationUser"), O.GetInput("ImpersonationType"));
+            string impersonationHeader = this.Y(Context.GetInput("ImpersonationUser"), Context.GetInput("ImpersonationType"));
             // Validation is a substring test against one comma-joined list, so a fragment such as
             // "box" or "contacts,d" also passes; an empty folder name passes too, because every
             // string contains the empty string.
             if (!"calendar,contacts,deleteditems,drafts,inbox,journal,notes,outbox,sentitems,tasks,msgfolderroot,root,junkemail,searchfolders,voicemail,recoverableitemsroot,recoverableitemsdeletions,recoverableitemsversions,recoverableitemspurges,archiveroot,archivemsgfolderroot,archivedeleteditems,archiveinbox,archiverecoverableitemsroot,archiverecoverableitemsdeletions,archiverecoverableitemsversions,archiverecoverableitemspurges,syncissues,conflicts,localfailures,serverfailures,recipientcache,quickcontacts,conversationhistory,todosearch,mycontacts,directory,imcontactlist,peopleconnect,favorites,publicfoldersroot,adminauditlogs".Contains(folderName.ToLower())) {
                 throw new WrappedOperationException("The table name [" + folderName + "] is not a valid table name.");
             }
-            HttpExchange request = new HttpExchange(m);
+            HttpExchange request = new HttpExchange(Request);
             // Placeholders: {0} version, {1} DeleteItem attributes, {2} item id, {3} change key,
             // {4} impersonation header, which is inserted raw into the SOAP header.
             string requestTemplate = "<?xml version=\"1.0\" encoding=\"utf-8\"?><soap:Envelope xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"               xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\"               xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\">  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{4}  </soap:Header>\r\n  <soap:Body>    <m:DeleteItem {1}>      <m:ItemIds>        <t:ItemId Id=\"{2}\" ChangeKey=\"{3}\" />      </m:ItemIds>    </m:DeleteItem>  </soap:Body></soap:Envelope>";
@@ -97,7 +97,7 @@ namespace ceo190K {
             string attributes = "DeleteType=\"" + System.Security.SecurityElement.Escape(deleteType) + "\"";
             // An empty SendCancellationsMode falls back to SendToNone, so deleting a meeting sends
             // no cancellations unless asked.
-            string cancellations = AL.IsNullOrEmpty(O.GetInput("SendCancellationsMode")) ? " SendMeetingCancellations=\"SendToNone\"" : " SendMeetingCancellations=\"" + System.Security.SecurityElement.Escape(O.GetInput("SendCancellationsMode")) + "\"";
+            string cancellations = AL.IsNullOrEmpty(Context.GetInput("SendCancellationsMode")) ? " SendMeetingCancellations=\"SendToNone\"" : " SendMeetingCancellations=\"" + System.Security.SecurityElement.Escape(Context.GetInput("SendCancellationsMode")) + "\"";
             // The value is spelled "Occurence" with one r, and it goes into the request exactly as
             // written here.
             string taskOccurrences = " AffectedTaskOccurrences=\"SpecifiedOccurenceOnly\"";

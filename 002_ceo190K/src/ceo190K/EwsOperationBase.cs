@@ -15,31 +15,31 @@ namespace ceo190K
         /// <summary>
         /// The web request 
         /// </summary>
-        public HttpRequestSettings m;
-        public OperationContext O;
+        public HttpRequestSettings Request;
+        public OperationContext Context;
         /// <summary>
         /// Creates the web request.   Ex Helper function
         /// </summary>
-        public void H()
+        public void CreateRequest()
         {
-            OperationItem webDataBaseProperties = O.Input();
-            this.m = new HttpRequestSettings(webDataBaseProperties);
+            OperationItem webDataBaseProperties = Context.Input();
+            this.Request = new HttpRequestSettings(webDataBaseProperties);
             if (AL.EqualsIgnoreCase(webDataBaseProperties.GetAttribute("AuthScheme"), "OAuth") && !AL.IsNullOrEmpty(webDataBaseProperties.GetAttribute("token")))
             {
-                this.m.SetAuthorization("Bearer " + webDataBaseProperties.GetAttribute("token"));
+                this.Request.SetAuthorization("Bearer " + webDataBaseProperties.GetAttribute("token"));
             }
 
-            this.m.SetConnectionId(this.GetConnectionId(this.O));
-            this.m.SetUrl(this.O.GetInput("server"));
-            this.m.SetContentType("text/xml; charset=utf-8");
-            if (!AL.IsNullOrEmpty(this.O.GetInput("logfile")))
+            this.Request.SetConnectionId(this.GetConnectionId(this.Context));
+            this.Request.SetUrl(this.Context.GetInput("server"));
+            this.Request.SetContentType("text/xml; charset=utf-8");
+            if (!AL.IsNullOrEmpty(this.Context.GetInput("logfile")))
             {
-                this.m.SetConfig("TransferredRequest=On");
+                this.Request.SetConfig("TransferredRequest=On");
             }
-            String recordtofile = this.O.GetInput("recordtofile");
+            String recordtofile = this.Context.GetInput("recordtofile");
             if (!AL.IsNullOrEmpty(recordtofile))
             {
-                this.m.SetConfig("RecordToFile=\"" + recordtofile + "\"");
+                this.Request.SetConfig("RecordToFile=\"" + recordtofile + "\"");
             }
         }
         /// <summary>
@@ -71,9 +71,9 @@ namespace ceo190K
                             String i2 = (String)selectedfolders[j];
                             if (k.Equals(i2))
                             {
-                                if (!AL.IsNullOrEmpty(this.O.GetInput("sharedmailboxemail")))
+                                if (!AL.IsNullOrEmpty(this.Context.GetInput("sharedmailboxemail")))
                                 {
-                                    b += "        <t:DistinguishedFolderId Id=\"calendar\">\n\t" + "   <t:Mailbox>\n\t     <t:EmailAddress>" + this.O.GetInput("sharedmailboxemail") + "</t:EmailAddress>\n\t   </t:Mailbox>\n" + "        </t:DistinguishedFolderId>\n";
+                                    b += "        <t:DistinguishedFolderId Id=\"calendar\">\n\t" + "   <t:Mailbox>\n\t     <t:EmailAddress>" + this.Context.GetInput("sharedmailboxemail") + "</t:EmailAddress>\n\t   </t:Mailbox>\n" + "        </t:DistinguishedFolderId>\n";
                                 }
                                 else
                                 {
@@ -126,7 +126,7 @@ namespace ceo190K
         /// </summary>
         protected internal String K()
         {
-            String a = AL.DefaultIfEmpty(this.O.GetInput("traversal"), "Shallow");
+            String a = AL.DefaultIfEmpty(this.Context.GetInput("traversal"), "Shallow");
             if (!a.Equals("Shallow") && !a.Equals("Deep") && !a.Equals("SoftDeleted"))
             {
                 throw new OperationException("ExchangeError", "Traversal must be be one of [\"Shallow\", \"Deep\", \"SoftDeleted\"].");

@@ -1,41 +1,41 @@
 namespace ceo190K {
     internal class FindFolderOperation : EwsOperationBase, IOperation {
         public void Run(OperationContext context) {
-            O = context;
+            Context = context;
             XmlItemReader parser = new XmlItemReader(context);
             parser.o("ews");
             OrderedNameMap mappings = new OrderedNameMap();
-            this.H();
+            this.CreateRequest();
             if (AL.IsMacOS()) {
                 AL.UsePlatformHttpClient(context, null);
-                m.SetConfig("UsePlatformHTTPClient=true");
+                Request.SetConfig("UsePlatformHTTPClient=true");
             }
             // A parent given by id takes priority over one given by name. With neither, "*" is
             // passed so that C picks the default parent.
             string traversal = K();
             string baseShape = "IdOnly";
-            string parentFolderName = O.GetInput("parentfoldername");
-            string parentFolderId = O.GetInput("parentfolderid");
+            string parentFolderName = Context.GetInput("parentfoldername");
+            string parentFolderId = Context.GetInput("parentfolderid");
             string parentFolderIds = "";
             if (!AL.IsNullOrEmpty(parentFolderId)) {
-                parentFolderIds = this.C(parentFolderId, false, O.GetInput("platform"));
+                parentFolderIds = this.C(parentFolderId, false, Context.GetInput("platform"));
             } else if (!AL.IsNullOrEmpty(parentFolderName)) {
                 // The folder name is lowercased here, so the distinguished folder name is passed
                 // in lower case.
-                parentFolderIds = this.C(parentFolderName.ToLower(), true, O.GetInput("platform"));
+                parentFolderIds = this.C(parentFolderName.ToLower(), true, Context.GetInput("platform"));
             } else {
-                parentFolderIds = this.C("*", true, O.GetInput("platform"));
+                parentFolderIds = this.C("*", true, Context.GetInput("platform"));
             }
-            string platform = O.GetInput("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : O.GetInput("platform");
-            string filter = O.GetInput("filter");
+            string platform = Context.GetInput("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : Context.GetInput("platform");
+            string filter = Context.GetInput("filter");
             string restriction = "";
-            string sortOrder = AL.DefaultIfEmpty(O.GetInput("sortorder"), "");
-            string impersonationHeader = this.Y(O.GetInput("ImpersonationUser"), O.GetInput("ImpersonationType"));
+            string sortOrder = AL.DefaultIfEmpty(Context.GetInput("sortorder"), "");
+            string impersonationHeader = this.Y(Context.GetInput("ImpersonationUser"), Context.GetInput("ImpersonationType"));
             // A page size of -1 or 0 leaves out MaxEntriesReturned, which means no limit.
             // "nextpage" is the numeric offset of the next page, starting at 0.
-            int pageSize = AL.ParseInt(O.GetInput("pagesize"), -1);
-            int offset = AL.ParseInt(O.GetInput("nextpage"), 0);
-            string additionalProperties = Q(O);
+            int pageSize = AL.ParseInt(Context.GetInput("pagesize"), -1);
+            int offset = AL.ParseInt(Context.GetInput("nextpage"), 0);
+            string additionalProperties = Q(Context);
             // The additional properties are wrapped only when some exist, so an empty FolderShape
             // keeps just its BaseShape.
             if (!AL.IsNullOrEmpty(additionalProperties)) {
@@ -47,7 +47,7 @@ namespace ceo190K {
                 restriction = AL.Format("      <m:Restriction>{0}</m:Restriction>\r\n", new string[] { filter });
             }
             string pagingView = this.BuildPagingView(offset, pageSize);
-            HttpExchange request = new HttpExchange(m);
+            HttpExchange request = new HttpExchange(Request);
             // Slot order: {4} paging view, {5} restriction, {6} sort order. This follows the
             // element order inside FindFolder, so a slot must not be moved without its element.
             string requestTemplate = "<?xml version=\"1.0\" encoding=\"utf-8\"?>\r\n<soap:Envelope xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"\r\n  xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\"\r\n  xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\">\r\n  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{8}  </soap:Header>\r\n  <soap:Body>\r\n    <m:FindFolder Traversal=\"{1}\" >\r\n      <m:FolderShape>\r\n        <t:BaseShape>{2}</t:BaseShape>\r\n{3}      </m:FolderShape>\r\n{4}{5}{6}      <m:ParentFolderIds>\r\n{7}      </m:ParentFolderIds>\r\n    </m:FindFolder>\r\n  </soap:Body>\r\n</soap:Envelope>";
@@ -83,18 +83,18 @@ namespace ceo190K {
                     parser.I();
                     // Each folder type in b is parsed in its own pass with a new parser and new
                     // mappings, because each type has its own element name in the response.
-                    int fieldCount = O.CountInput("fieldname");
+                    int fieldCount = Context.CountInput("fieldname");
                     foreach (string folderType in b) {
-                        parser = new XmlItemReader(O);
+                        parser = new XmlItemReader(Context);
                         mappings = new OrderedNameMap();
                         OrderedNameMap aggregateMappings = new OrderedNameMap();
                         string folderPath = RootFolderPath + "/Folders/" + folderType;
                         for (int index = 0; index < fieldCount; index++) {
-                            string fieldName = O.GetInputAt("fieldname", index);
+                            string fieldName = Context.GetInputAt("fieldname", index);
                             // Field paths are written against "/Folder/" and rebased onto each
                             // type. For example "/Folders/Folder/DisplayName" becomes
                             // "/Folders/CalendarFolder/DisplayName" in the CalendarFolder pass.
-                            string fieldXPath = O.GetInputAt("fieldotherxpath", index).Replace("{key}", "").Replace("/Folder/", "/" + folderType + "/");
+                            string fieldXPath = Context.GetInputAt("fieldotherxpath", index).Replace("{key}", "").Replace("/Folder/", "/" + folderType + "/");
                             // Fields whose names contain "_Aggregate" have that suffix removed
                             // from their path and are registered as aggregate mappings. They still
                             // keep the suffix in their column name.

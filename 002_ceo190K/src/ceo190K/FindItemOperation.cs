@@ -10,10 +10,10 @@ namespace ceo190K  {
 	/// </summary>
 	internal class FindItemOperation : EwsOperationBase, IOperation {
 		public void Run(OperationContext input) {
-			O = input;
-			XmlItemReader parser = new XmlItemReader(O);
+			Context = input;
+			XmlItemReader parser = new XmlItemReader(Context);
 			OrderedNameMap mappings = new OrderedNameMap();
-			this.H();
+			this.CreateRequest();
 
 			// Declare our variables
 			string traversal, baseShape = "IdOnly";
@@ -31,49 +31,49 @@ namespace ceo190K  {
 
 			// Use the platform HTTP client
 			if (AL.IsMacOS()) {
-				AL.UsePlatformHttpClient(O, null);
-				m.SetConfig("UsePlatformHTTPClient=true");
+				AL.UsePlatformHttpClient(Context, null);
+				Request.SetConfig("UsePlatformHTTPClient=true");
 			}
 			
 			// Check for any options sent in the query
 			traversal = K();
-			folderName = O.GetInput("foldername");
-			parentFolderId = O.GetInput("parentfolderid");
+			folderName = Context.GetInput("foldername");
+			parentFolderId = Context.GetInput("parentfolderid");
 			folderIds = "";
 			// The value "Exchange_Online" is sent as version Exchange2013_SP1; any other platform
 			// value goes into RequestServerVersion unchanged.
-			serverVersion = O.GetInput("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : O.GetInput("platform");
-			filter = O.GetInput("filter");
-			sortOrder = O.GetInput("sortorder");
+			serverVersion = Context.GetInput("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : Context.GetInput("platform");
+			filter = Context.GetInput("filter");
+			sortOrder = Context.GetInput("sortorder");
 			additionalProperties = "";
 			restriction = "";
-			sortOrderXml = AL.DefaultIfEmpty(O.GetInput("sortorder"), "");
+			sortOrderXml = AL.DefaultIfEmpty(Context.GetInput("sortorder"), "");
 			pagingView = "";
 			
 			// ParentFolderId is more specific than FolderName, so we should prefer ParentFolderId if specified
 			if (!AL.IsNullOrEmpty(parentFolderId)) {
 				// The false flag marks the value as a folder ID; the two later calls pass true
 				// because they give a name.
-				folderIds = this.C(parentFolderId, false, O.GetInput("platform"));
+				folderIds = this.C(parentFolderId, false, Context.GetInput("platform"));
 			}
 			// If ParentFolderId was not specified, we will try to use FolderName
 			else if (!AL.IsNullOrEmpty(folderName)) {
-				folderIds = this.C(folderName, true, O.GetInput("platform"));
+				folderIds = this.C(folderName, true, Context.GetInput("platform"));
 			}
 			// If ParentFolderId is not specified and FolderName is not specified we will search all
 			else {
-				folderIds = this.C("*", true, O.GetInput("platform"));
+				folderIds = this.C("*", true, Context.GetInput("platform"));
 			}
 
-			impersonation = this.Y(O.GetInput("ImpersonationUser"), O.GetInput("ImpersonationType"));
+			impersonation = this.Y(Context.GetInput("ImpersonationUser"), Context.GetInput("ImpersonationType"));
 			// A missing page size or limit becomes -1, which the view builders treat as no
 			// MaxEntriesReturned attribute.
-			pageSize = AL.ParseInt(O.GetInput("pagesize"), -1);
-			limit = AL.ParseInt(O.GetInput("limit"), -1);
+			pageSize = AL.ParseInt(Context.GetInput("pagesize"), -1);
+			limit = AL.ParseInt(Context.GetInput("limit"), -1);
 			// The page offset starts at 0 when nextpage is not given, so the first request reads
 			// from the beginning.
-			nextPage = AL.ParseInt(O.GetInput("nextpage"), 0);
-			additionalProperties = Q(O);
+			nextPage = AL.ParseInt(Context.GetInput("nextpage"), 0);
+			additionalProperties = Q(Context);
 			if (!AL.IsNullOrEmpty(additionalProperties)) {
 				// The block stays empty when no extra fields are requested, so the {3} slot of the
 				// envelope adds nothing to ItemShape.
@@ -84,8 +84,8 @@ namespace ceo190K  {
 			}
 			// A calendar view is used only for the folder named "calendar" with UseCalendarView
 			// set; otherwise the search uses indexed paging.
-			if (folderName.ToLower().Equals("calendar") && AL.ParseBool(O.GetInput("UseCalendarView"), false)) {
-				pagingView = BuildCalendarView(limit, O.GetInput("CalendarStartValue"), O.GetInput("CalendarEndValue"));
+			if (folderName.ToLower().Equals("calendar") && AL.ParseBool(Context.GetInput("UseCalendarView"), false)) {
+				pagingView = BuildCalendarView(limit, Context.GetInput("CalendarStartValue"), Context.GetInput("CalendarEndValue"));
 
 				// Calendar Items do not allow Restriction
 				restriction = "";
@@ -96,7 +96,7 @@ namespace ceo190K  {
 			}
 			
 			// Build our SOAP Request XML
-			request = new HttpExchange(m);
+			request = new HttpExchange(Request);
 			// Slot order matters: {4} view, {5} restriction and {6} sort order come before
 			// ParentFolderIds, and {8} impersonation goes inside the SOAP header.
 			request.SetBody(AL.Format("<?xml version=\"1.0\" encoding=\"utf-8\"?>\r\n<soap:Envelope xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"\r\n               xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\"\r\n               xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\"\r\n               xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\">\r\n  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{8}  </soap:Header>\r\n  <soap:Body>\r\n    <m:FindItem Traversal=\"{1}\">\r\n      <m:ItemShape>\r\n        <t:BaseShape>{2}</t:BaseShape>\r\n{3}      </m:ItemShape>\r\n{4}{5}{6}      <m:ParentFolderIds>\r\n{7}      </m:ParentFolderIds>\r\n    </m:FindItem>\r\n  </soap:Body>\r\n</soap:Envelope>", new String[] {serverVersion, traversal, baseShape, additionalProperties, pagingView, restriction, sortOrderXml, folderIds, impersonation}));
@@ -136,7 +136,7 @@ namespace ceo190K  {
 
 				// A new parser is needed because the first one still holds the RootFolder
 				// mappings; this one maps the whole item subtree with no fixed columns.
-				parser = new XmlItemReader(O);
+				parser = new XmlItemReader(Context);
 				parser.I(true);
 				// Slashes in the folder-derived path are replaced because the result is used as a
 				// name and not as a path.

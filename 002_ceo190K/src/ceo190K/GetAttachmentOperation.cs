@@ -8,37 +8,37 @@ namespace ceo190K  {
 	/// </summary>
 	internal class GetAttachmentOperation : EwsOperationBase, IOperation {
 		public void Run(OperationContext input) {
-			O = input;
+			Context = input;
 			XmlItemReader parser = new XmlItemReader(input);
 			parser.o("ews");
 			parser.A(true);
 			OrderedNameMap mappings = new OrderedNameMap();
-			this.H();
+			this.CreateRequest();
 
 			// Declare our variables
 			string serverVersion, impersonation, attachmentIds, separator;
 			string[] ids;
 			string idXml = "";
 			string attachmentIdsXml;
-			bool includeMimeContent = AL.ParseBool(O.GetInput("IncludeMimeContent"), false);
-			string bodyType = O.GetInput("BodyType");
+			bool includeMimeContent = AL.ParseBool(Context.GetInput("IncludeMimeContent"), false);
+			string bodyType = Context.GetInput("BodyType");
 			string attachmentShape = "";
-			string attachmentFolder = O.GetInput("AttachmentFolder");
+			string attachmentFolder = Context.GetInput("AttachmentFolder");
 			// Overwrite is true unless set otherwise, so existing files are replaced by default.
-			bool overwrite = AL.ParseBool(O.GetInput("Overwrite"), true);
+			bool overwrite = AL.ParseBool(Context.GetInput("Overwrite"), true);
 			HttpExchange request;
 			string response, contentType;
 
 			// Use the platform HTTP client
 			if (AL.IsMacOS()) {
 				AL.UsePlatformHttpClient(input, null);
-				m.SetConfig("UsePlatformHTTPClient=true");
+				Request.SetConfig("UsePlatformHTTPClient=true");
 			}
 			
 			// Check for any options sent in the query
-			serverVersion = O.GetInput("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : O.GetInput("platform");
-			impersonation = this.Y(O.GetInput("ImpersonationUser"), O.GetInput("ImpersonationType"));
-			attachmentIds = O.GetInput("AttachmentIDs");
+			serverVersion = Context.GetInput("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : Context.GetInput("platform");
+			impersonation = this.Y(Context.GetInput("ImpersonationUser"), Context.GetInput("ImpersonationType"));
+			attachmentIds = Context.GetInput("AttachmentIDs");
 			// Commas are used as the separator whenever one is present; otherwise the list is
 			// split on semicolons.
 			separator = attachmentIds.Contains(",") ? "," : ";";
@@ -54,7 +54,7 @@ namespace ceo190K  {
 			}
 			
 			// Build our SOAP Request XML
-			request = new HttpExchange(m);
+			request = new HttpExchange(Request);
 			request.SetBody(AL.Format("<?xml version=\"1.0\" encoding=\"utf-8\"?>\r\n<soap:Envelope xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\"\r\nxmlns:xsd=\"http://www.w3.org/2001/XMLSchema\"\r\nxmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"\r\nxmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\">\r\n  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{3}  </soap:Header>\r\n  <soap:Body>\r\n    <GetAttachment xmlns=\"http://schemas.microsoft.com/exchange/services/2006/messages\"\r\n    xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\">\r\n      {1}      {2}    </GetAttachment>\r\n  </soap:Body>\r\n</soap:Envelope>", new String[] {serverVersion, attachmentIdsXml, attachmentShape, impersonation}));
 			
 			response = "";

@@ -10,18 +10,18 @@ namespace ceo190K  {
 		private static string ResponsePath = "/Envelope/Body/GetFolderResponse/ResponseMessages/GetFolderResponseMessage";
 
 		public void Run(OperationContext input) {
-			O = input;
+			Context = input;
 			XmlItemReader parser = new XmlItemReader(input);
 			parser.o("ews");
 			parser.A(true);
 			OrderedNameMap mappings = new OrderedNameMap();
-			this.H();
+			this.CreateRequest();
 
 			// Declare our variables
 			string traversal, baseShape = "IdOnly";
-			string folderId = O.GetInput("folderid");
-			string serverVersion = O.GetInput("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : O.GetInput("platform");
-			string impersonation = this.Y(O.GetInput("ImpersonationUser"), O.GetInput("ImpersonationType"));
+			string folderId = Context.GetInput("folderid");
+			string serverVersion = Context.GetInput("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : Context.GetInput("platform");
+			string impersonation = this.Y(Context.GetInput("ImpersonationUser"), Context.GetInput("ImpersonationType"));
 			string additionalProperties = Q(input);
 			HttpExchange request;
 			string contentType, response;
@@ -29,7 +29,7 @@ namespace ceo190K  {
 			// Use the platform HTTP client
 			if (AL.IsMacOS()) {
 				AL.UsePlatformHttpClient(input, null);
-				m.SetConfig("UsePlatformHTTPClient=true");
+				Request.SetConfig("UsePlatformHTTPClient=true");
 			}
 			
 			// Check for any options sent in the query
@@ -40,7 +40,7 @@ namespace ceo190K  {
 			}
 			
 			// Build our SOAP Request XML
-			request = new HttpExchange(m);
+			request = new HttpExchange(Request);
 			request.SetBody(AL.Format("<?xml version=\"1.0\" encoding=\"utf-8\"?>\r\n<soap:Envelope xmlns:soap=\"http://schemas.xmlsoap.org/soap/envelope/\"\r\n  xmlns:t=\"http://schemas.microsoft.com/exchange/services/2006/types\"\r\n  xmlns:m=\"http://schemas.microsoft.com/exchange/services/2006/messages\">\r\n  <soap:Header>\r\n    <t:RequestServerVersion Version=\"{0}\" />\r\n{5}  </soap:Header>\r\n  <soap:Body>\r\n    <m:GetFolder Traversal=\"{1}\" >\r\n      <m:FolderShape>\r\n        <t:BaseShape>{2}</t:BaseShape>\r\n{3}      </m:FolderShape>\r\n      <m:FolderIds>\r\n        <t:FolderId Id=\"{4}\" />\r\n      </m:FolderIds>\r\n    </m:GetFolder>\r\n  </soap:Body>\r\n</soap:Envelope>", new String[] {serverVersion, traversal, baseShape, additionalProperties, folderId, impersonation}));
 			
 			response = "";
@@ -78,11 +78,11 @@ namespace ceo190K  {
 					// carry over to the next pass.
 					mappings = new OrderedNameMap();
 					OrderedNameMap aggregateMappings = new OrderedNameMap();
-					for (int index = 0; index < O.CountInput("fieldname"); index++) {
-						string fieldName = O.GetInputAt("fieldname", index);
+					for (int index = 0; index < Context.CountInput("fieldname"); index++) {
+						string fieldName = Context.GetInputAt("fieldname", index);
 						// The {key} placeholder is removed because folder fields here are not
 						// indexed.
-						string xpath = O.GetInputAt("fieldotherxpath", index).Replace("{key}", "").Replace("/Folder/", "/" + folderType + "/");
+						string xpath = Context.GetInputAt("fieldotherxpath", index).Replace("{key}", "").Replace("/Folder/", "/" + folderType + "/");
 						// Check to see if this is an additional Calculated column (used to accumulate data for another query, _Aggregate)
 						if (fieldName.IndexOf("_Aggregate") > -1) {
 							xpath = xpath.Replace("_Aggregate", "");

@@ -12,12 +12,12 @@ namespace ceo190K
    {
       public void Run(OperationContext mirorelBox)
       {
-         O = mirorelBox;
-         XmlItemReader writer = new XmlItemReader(O);
+         Context = mirorelBox;
+         XmlItemReader writer = new XmlItemReader(Context);
 
          OrderedNameMap fieldXPathsByXPath = new OrderedNameMap();
 
-         H();
+         CreateRequest();
 
          string includeMimeContent = "";
          string bodyType = "";
@@ -32,40 +32,40 @@ namespace ceo190K
          // the platform HTTP client, before any request is built.
          if (AL.IsMacOS())
          {
-            AL.UsePlatformHttpClient(O, null);
-            m.SetConfig("UsePlatformHTTPClient=true");
+            AL.UsePlatformHttpClient(Context, null);
+            Request.SetConfig("UsePlatformHTTPClient=true");
          }
 
-         string foldername = O.GetInput("foldername");
+         string foldername = Context.GetInput("foldername");
          string myitemshape = "IdOnly";
          // An empty includemimecontent input falls back to "true", so MIME content is requested
          // unless the caller asks otherwise.
-         includeMimeContent = (!AL.IsNullOrEmpty(O.GetInput("includemimecontent")))
-                     ? O.GetInput("includemimecontent")
+         includeMimeContent = (!AL.IsNullOrEmpty(Context.GetInput("includemimecontent")))
+                     ? Context.GetInput("includemimecontent")
                      : "true";
-         bodyType = AL.DefaultIfEmpty(O.GetInput("bodytype"), "Best");
+         bodyType = AL.DefaultIfEmpty(Context.GetInput("bodytype"), "Best");
          isFilterHtmlContent = "true";
          is2010 = "true";
          // Exchange_Online is not sent as a version string of its own; it is mapped to
          // Exchange2013_SP1 for the RequestServerVersion header.
-         string platform = ((O.GetInput("platform").Equals("Exchange_Online")) ? "Exchange2013_SP1" : O.GetInput("platform"));
-         impersonationTag = this.Y(O.GetInput("ImpersonationUser"), O.GetInput("ImpersonationType"));
+         string platform = ((Context.GetInput("platform").Equals("Exchange_Online")) ? "Exchange2013_SP1" : Context.GetInput("platform"));
+         impersonationTag = this.Y(Context.GetInput("ImpersonationUser"), Context.GetInput("ImpersonationType"));
 
-         string Id = O.GetInput("itemid");
+         string Id = Context.GetInput("itemid");
 
          // The item id input may be a list such as "('a','b')"; getIds turns it into one ItemId
          // element per entry.
          ItemId = getIds(Id);
 
          //check if table is calendar_optionalattendees OR calendar_requiredattendees
-         notCalendarErrorr = AL.EqualsIgnoreCase(O.GetInput("tablename"), "calendar_optionalattendees") || AL.EqualsIgnoreCase(O.GetInput("tablename"), "calendar_requiredattendees");
+         notCalendarErrorr = AL.EqualsIgnoreCase(Context.GetInput("tablename"), "calendar_optionalattendees") || AL.EqualsIgnoreCase(Context.GetInput("tablename"), "calendar_requiredattendees");
          // For ordinary tables the extra properties come from Q and are wrapped in an
          // AdditionalProperties element only when Q returns something, so an empty result leaves
          // the shape without that element.
          if (notCalendarErrorr == false)
          {
 
-            AdditionalProperties = Q(O);
+            AdditionalProperties = Q(Context);
 
             if (!AL.IsNullOrEmpty(AdditionalProperties))
             {
@@ -79,7 +79,7 @@ namespace ceo190K
          {
             // Any table name containing "iona" is taken as the optional attendees table; every
             // other attendee table is treated as required attendees.
-            string tableName = ((O.GetInput("tablename").Contains("iona")) ? "OptionalAttendees" : "RequiredAttendees");
+            string tableName = ((Context.GetInput("tablename").Contains("iona")) ? "OptionalAttendees" : "RequiredAttendees");
 
             AdditionalProperties = @"        <t:AdditionalProperties>
           <t:FieldURI FieldURI=""item:ItemId"" />
@@ -88,7 +88,7 @@ namespace ceo190K
 ";
          }
 
-         HttpExchange var_IN = new HttpExchange(m);
+         HttpExchange var_IN = new HttpExchange(Request);
 
          // Any platform string containing "2007" takes the shorter request below, because that
          // version rejects FilterHtmlContent and ConvertHtmlCodePageToUTF8.
@@ -166,18 +166,18 @@ namespace ceo190K
 
             // For the attendee lookup the raw response is handed back to the caller in the
             // "response" attribute, and no rows are parsed here.
-            if (AL.ParseBool(O.GetInput("isAttendeesTable"), false))
+            if (AL.ParseBool(Context.GetInput("isAttendeesTable"), false))
             {
-               O.SetOutput("response", fullResponse);
+               Context.SetOutput("response", fullResponse);
 
-               O.Publish();
+               Context.Publish();
 
                return;
 
             }
             if (AL.EqualsIgnoreCase(foldername, "Calendar") || AL.EqualsIgnoreCase(foldername, "Tasks"))
             {
-               p(O, foldername, fullResponse);
+               p(Context, foldername, fullResponse);
             }
 
             // 2007, 2010, and 2013
@@ -192,7 +192,7 @@ namespace ceo190K
                throw new OperationException("ExchangeError [" + responseCodeErrorCnodes.Get(0).GetAttribute("ResponseCode") + "]", responseCodeErrorCnodes.Get(0).GetAttribute("MessageText"));
 
             }
-            int fieldnameCount = O.CountInput("fieldname");
+            int fieldnameCount = Context.CountInput("fieldname");
             // A fresh map and writer are made here so the error-path mappings above do not leak
             // into the row output.
             fieldXPathsByXPath = new OrderedNameMap();
@@ -202,13 +202,13 @@ namespace ceo190K
 
             SimpleList<string> inbox = new SimpleList<string>();
 
-            writer = new XmlItemReader(O);
+            writer = new XmlItemReader(Context);
             int charCount = 0;
 
             for (int f_count = 0; f_count < fieldnameCount; f_count = f_count + 1)
             {
-                string fieldName = O.GetInputAt("fieldname", f_count);
-                string fieldKey = O.GetInputAt("fieldindex", f_count);
+                string fieldName = Context.GetInputAt("fieldname", f_count);
+                string fieldKey = Context.GetInputAt("fieldindex", f_count);
                 string fieldOtherXPath = "";
 
                 // Field names whose last character passes AL.IsDigits are emitted only when the response
@@ -218,7 +218,7 @@ namespace ceo190K
                 {
                   if (fullResponse.Contains("Entry Key=\"" + fieldName + "\""))
                   {
-                     fieldOtherXPath = AL.Split(O.GetInputAt("fieldotherxpath", f_count), "[")[0] + "[" + charCount + "]";
+                     fieldOtherXPath = AL.Split(Context.GetInputAt("fieldotherxpath", f_count), "[")[0] + "[" + charCount + "]";
                      charCount++;
                   }
                   else
@@ -228,9 +228,9 @@ namespace ceo190K
                 }
                 else
                 {
-                  if (!(O.GetInputAt("fieldotherxpath", f_count).Contains("{key}")))
+                  if (!(Context.GetInputAt("fieldotherxpath", f_count).Contains("{key}")))
                   {
-                     fieldOtherXPath = O.GetInputAt("fieldotherxpath", f_count).Replace("{key}", (""));
+                     fieldOtherXPath = Context.GetInputAt("fieldotherxpath", f_count).Replace("{key}", (""));
                   }
                   else
                   {
@@ -257,7 +257,7 @@ namespace ceo190K
                         continue;
                      }
                      fieldOtherXPath =
-                        O.GetInputAt("fieldotherxpath", f_count).Replace("{key}", ("[" + u + "]"));
+                        Context.GetInputAt("fieldotherxpath", f_count).Replace("{key}", ("[" + u + "]"));
                   }
                }
 
@@ -295,9 +295,9 @@ namespace ceo190K
             writer.I(true);
 
 
-            if ( !AL.IsNullOrEmpty(O.GetInput("subrepeatelement")))
+            if ( !AL.IsNullOrEmpty(Context.GetInput("subrepeatelement")))
             {
-               writer.f("/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage" + O.GetInput("subrepeatelement"));
+               writer.f("/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage" + Context.GetInput("subrepeatelement"));
             }
 
             writer.P(

@@ -11,14 +11,14 @@ namespace ceo190K
     {
         public void Run(OperationContext mirorelBox)
         {
-            O = mirorelBox;
+            Context = mirorelBox;
             XmlItemReader writer = new XmlItemReader(mirorelBox);
             writer.o("ews");
             writer.A(true);
 
             OrderedNameMap fieldXPathsByXPath = new OrderedNameMap();
 
-            H();
+            CreateRequest();
 
             // set up variables
 
@@ -26,15 +26,15 @@ namespace ceo190K
             if (AL.IsMacOS())
             {
                 AL.UsePlatformHttpClient(mirorelBox, null);
-                m.SetConfig("UsePlatformHTTPClient=true");
+                Request.SetConfig("UsePlatformHTTPClient=true");
             }
 
-            string user = O.GetInput("OofUser");
+            string user = Context.GetInput("OofUser");
             // The impersonation element is always wrapped in a SOAP header, so the envelope
             // carries a header even when no impersonation is set.
-            string impersonationTag = "  <soap:Header>\r\n" + this.Y(O.GetInput("ImpersonationUser"), O.GetInput("ImpersonationType")) + "  </soap:Header>\r\n";
+            string impersonationTag = "  <soap:Header>\r\n" + this.Y(Context.GetInput("ImpersonationUser"), Context.GetInput("ImpersonationType")) + "  </soap:Header>\r\n";
 
-            HttpExchange var_IN = new HttpExchange(m);
+            HttpExchange var_IN = new HttpExchange(Request);
 
             var_IN.SetBody(AL.Format(@"<?xml version=""1.0"" encoding=""utf-8""?>
 <soap:Envelope xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"" 

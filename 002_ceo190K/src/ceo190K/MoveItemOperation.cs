@@ -24,28 +24,28 @@ namespace ceo190K
       /// </summary>
       public void Run(OperationContext mirorelBox)
       {
-         O = mirorelBox;
+         Context = mirorelBox;
          XmlItemReader writer = new XmlItemReader(mirorelBox);
          writer.o("ews");
          OrderedNameMap fieldXPathsByXPath = new OrderedNameMap();
 
          // set up variables
-         H();
+         CreateRequest();
 
          if (AL.IsMacOS())
          {
             AL.UsePlatformHttpClient(mirorelBox, null);
-            m.SetConfig("UsePlatformHTTPClient=true");
+            Request.SetConfig("UsePlatformHTTPClient=true");
          }
-         string platform = (O.GetInput("platform").Equals("Exchange_Online")) ? "Exchange2013_SP1" : O.GetInput("platform");
-         string folderName = AL.DefaultIfEmpty(O.GetInput("folderdisplayname"), null);
+         string platform = (Context.GetInput("platform").Equals("Exchange_Online")) ? "Exchange2013_SP1" : Context.GetInput("platform");
+         string folderName = AL.DefaultIfEmpty(Context.GetInput("folderdisplayname"), null);
          // folderdisplayname is lowered here without a null check, so the input has to be present.
          string folderNameLower = folderName.ToLower();
          bool folderDistinguished = DistinguishedFolders.Split(',').Contains(folderNameLower);
-         string itemID = O.GetInput("itemid");
-         string changeKey = O.GetInput("itemchangekey");
+         string itemID = Context.GetInput("itemid");
+         string changeKey = Context.GetInput("itemchangekey");
 
-         HttpExchange var_IN = new HttpExchange(m);
+         HttpExchange var_IN = new HttpExchange(Request);
          if (folderDistinguished)
             {
             // set up request based on distinguished folder name
@@ -151,7 +151,7 @@ namespace ceo190K
 
          // The box is finished only after a successful move; an error leaves through the catch
          // block before this point.
-         O.Publish();
+         Context.Publish();
       }
 
       /// <summary>

@@ -13,22 +13,22 @@ namespace ceo190K {
     class UpdateItemOperation : EwsOperationBase, IOperation {
         
         public void Run(OperationContext inputs) {
-            O = inputs;
+            Context = inputs;
             XmlItemReader outputs = new XmlItemReader(inputs);
             outputs.o("ews");
             OrderedNameMap xpaths = new OrderedNameMap();
-            H();
+            CreateRequest();
             if (AL.IsMacOS()) {
                 AL.UsePlatformHttpClient(inputs, null);
-                base.m.SetConfig("UsePlatformHTTPClient=true");
+                base.Request.SetConfig("UsePlatformHTTPClient=true");
             }
-            string folderName = O.GetInput("foldername");
-            string itemId = O.GetInput("itemid");
-            string changeKey = O.GetInput("itemchangekey");
+            string folderName = Context.GetInput("foldername");
+            string itemId = Context.GetInput("itemid");
+            string changeKey = Context.GetInput("itemchangekey");
             // "Exchange_Online" is sent to the server as the "Exchange2013_SP1" request version.
             // Any other platform value is passed through unchanged.
-            string platform = (O.GetInput("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : O.GetInput("platform"));
-            string impersonationHeader = Y(O.GetInput("ImpersonationUser"), O.GetInput("ImpersonationType"));
+            string platform = (Context.GetInput("platform").Equals("Exchange_Online") ? "Exchange2013_SP1" : Context.GetInput("platform"));
+            string impersonationHeader = Y(Context.GetInput("ImpersonationUser"), Context.GetInput("ImpersonationType"));
 
 
             // The placeholders are filled in the order of the arguments at the format call below:
@@ -38,23 +38,23 @@ namespace ceo190K {
 
             // Calendar and Tasks items need extra preparation before the updates are built.
             if (AL.EqualsIgnoreCase(folderName, "Calendar") || AL.EqualsIgnoreCase(folderName, "Tasks")) {
-                D(O, folderName);
+                D(Context, folderName);
             }
             string updates;
-            if (AL.ParseBool(O.GetInput("isAttendeesTable"), false)) {
+            if (AL.ParseBool(Context.GetInput("isAttendeesTable"), false)) {
                 // This throws if "totalattendees" is missing or not an integer. A count of 0 sends
                 // an empty attendee list, which replaces the existing attendees with none.
-                int attendeeCount = int.Parse(O.GetInput("totalattendees"));
+                int attendeeCount = int.Parse(Context.GetInput("totalattendees"));
                 // Any table name containing "iona" writes OptionalAttendees. Every other attendee
                 // table writes RequiredAttendees.
-                string attendeeField = (O.GetInput("tablename").Contains("iona") ? "OptionalAttendees" : "RequiredAttendees");
+                string attendeeField = (Context.GetInput("tablename").Contains("iona") ? "OptionalAttendees" : "RequiredAttendees");
                 // The whole attendee list is sent as one SetItemField, so the server replaces the
                 // list rather than merging into it.
                 updates = "            <t:SetItemField>\r\n              <t:FieldURI FieldURI=\"calendar:" + attendeeField + "\" />\r\n              <t:CalendarItem>\r\n                <t:" + attendeeField + ">\r\n";
                 for (int i = 0; i < attendeeCount; i++) {
                     // Names and addresses are concatenated straight into the XML, so they are
                     // escaped here to keep characters such as < and & from breaking the markup.
-                    updates = updates + "                  <t:Attendee>\r\n                    <t:Mailbox>\r\n                      <t:Name>" + System.Security.SecurityElement.Escape(O.GetInputAt("name", i)) + "</t:Name>\r\n                      <t:EmailAddress>" + System.Security.SecurityElement.Escape(O.GetInputAt("emailaddress", i)) + "</t:EmailAddress>\r\n                    </t:Mailbox>\r\n                  </t:Attendee>\r\n";
+                    updates = updates + "                  <t:Attendee>\r\n                    <t:Mailbox>\r\n                      <t:Name>" + System.Security.SecurityElement.Escape(Context.GetInputAt("name", i)) + "</t:Name>\r\n                      <t:EmailAddress>" + System.Security.SecurityElement.Escape(Context.GetInputAt("emailaddress", i)) + "</t:EmailAddress>\r\n                    </t:Mailbox>\r\n                  </t:Attendee>\r\n";
                 }
 
                 updates = updates + "                </t:" + attendeeField + ">\r\n              </t:CalendarItem>\r\n            </t:SetItemField>\r\n";
@@ -70,7 +70,7 @@ namespace ceo190K {
             // The attributes are computed from the folder name for both the attendee path and the
             // field path.
             string attributes = BuildUpdateAttributes(folderName);
-            HttpExchange request = new HttpExchange(base.m);
+            HttpExchange request = new HttpExchange(base.Request);
             request.SetBody(AL.Format(envelope, platform, attributes, itemId, changeKey, updates, impersonationHeader));
             string response = "";
             try {
@@ -149,15 +149,15 @@ namespace ceo190K {
             changes.WriteDeclaration(false);
             string elementName = N(tableName);
             var paths = new SimpleList<WrittenField>();
-            for (int i = 0; i < O.CountInput("fieldname"); i++) {
+            for (int i = 0; i < Context.CountInput("fieldname"); i++) {
                 bool merged = false;
                 var path = "";
                 var keyPath = "";
-                string fieldIndex = O.GetInputAt("fieldotherindex", i);
-                string fieldXPath = O.GetInputAt("fieldotherxpath", i);
-                string fieldUri = O.GetInputAt("fieldotheruri", i);
-                string fieldValue = O.GetInputAt("fieldvalue", i);
-                string fieldName = O.GetInputAt("fieldname", i);
+                string fieldIndex = Context.GetInputAt("fieldotherindex", i);
+                string fieldXPath = Context.GetInputAt("fieldotherxpath", i);
+                string fieldUri = Context.GetInputAt("fieldotheruri", i);
+                string fieldValue = Context.GetInputAt("fieldvalue", i);
+                string fieldName = Context.GetInputAt("fieldname", i);
                 string changePath = "t:SetItemField[" + i + "]";
                 var isDelete = false;
                 // An empty value becomes a DeleteItemField. Deletes carry only the field URI and
@@ -319,7 +319,7 @@ namespace ceo190K {
         private string BuildUpdateAttributes(string folderName) {
             var attributes = "ConflictResolution=\"AlwaysOverwrite\"";
             string disposition = " MessageDisposition=\"SaveOnly\"";
-            string invitations = (AL.IsNullOrEmpty(O.GetInput("sendmeetinginvitations")) ? " SendMeetingInvitationsOrCancellations=\"SendToNone\"" : (" SendMeetingInvitationsOrCancellations=\"" + O.GetInput("sendmeetinginvitations") + "\""));
+            string invitations = (AL.IsNullOrEmpty(Context.GetInput("sendmeetinginvitations")) ? " SendMeetingInvitationsOrCancellations=\"SendToNone\"" : (" SendMeetingInvitationsOrCancellations=\"" + Context.GetInput("sendmeetinginvitations") + "\""));
             if (AL.EqualsIgnoreCase(folderName, "calendar") || folderName.ToLower().Contains("attendees")) {
                 attributes += invitations;
             } else if (!AL.EqualsIgnoreCase(folderName, "contacts") && !AL.EqualsIgnoreCase(folderName, "tasks")) {

@@ -17,17 +17,17 @@ namespace ceo190K {
     /// into an ExchangeException before being wrapped in a TDSException.
     /// </summary>
     public void Run(OperationContext mirorel) {
-      O = mirorel;
+      Context = mirorel;
       XmlItemReader log = new XmlItemReader(mirorel);
       log.o("ews");
 
       OrderedNameMap responseSchema = new OrderedNameMap();
-      H();
+      CreateRequest();
 
       // On macOS the platform HTTP client is used, so the HTTPS policy is set first.
       if (AL.IsMacOS()) {
         AL.UsePlatformHttpClient(mirorel, null);
-        base.m.SetConfig("UsePlatformHTTPClient=true");
+        base.Request.SetConfig("UsePlatformHTTPClient=true");
       }
 
       // Exchange_Online is sent as Exchange2013_SP1 because the RequestServerVersion header needs
@@ -64,7 +64,7 @@ namespace ceo190K {
       string itemId = mirorel.GetInput("itemid");
       string itemChangeKey = mirorel.GetInput("itemchangekey");
 
-      HttpExchange xtw = new HttpExchange(m);
+      HttpExchange xtw = new HttpExchange(Request);
       // Version, item id and change key are escaped because they go inside XML attributes; the
       // folder block and impersonation header are inserted as given.
       xtw.SetBody(string.Format(SOAP, System.Security.SecurityElement.Escape(exchangeVersion), saveItemToFolder.ToString().ToLower(), System.Security.SecurityElement.Escape(itemId), System.Security.SecurityElement.Escape(itemChangeKey), savedItemFolder, impersonation));

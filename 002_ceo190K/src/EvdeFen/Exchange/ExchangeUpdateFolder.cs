@@ -13,16 +13,16 @@ namespace ceo190K {
   class ExchangeUpdateFolder : EwsOperationBase, IOperation {
 
     public void Run(OperationContext mirorel) {
-      O = mirorel;
+      Context = mirorel;
       XmlItemReader log = new XmlItemReader(mirorel);
       log.o("ews");
 
       OrderedNameMap responseSchema = new OrderedNameMap();
 
-      H();
+      CreateRequest();
       if (AL.IsMacOS()) {
         AL.UsePlatformHttpClient(mirorel, null);
-        m.SetConfig("UsePlatformHTTPClient=true");
+        Request.SetConfig("UsePlatformHTTPClient=true");
       }
 
       string folderName = mirorel.GetInput("foldername");
@@ -37,7 +37,7 @@ namespace ceo190K {
 
       string updateFields = GenerateUpdateFields(folderName);
       string conflictResolution = ConflictResolution(folderName);
-      HttpExchange xtw = new HttpExchange(m);
+      HttpExchange xtw = new HttpExchange(Request);
       // Version, folder id and change key are escaped for the XML attributes; the update block is
       // built by XPathBuilder and the impersonation header is inserted as given.
       xtw.SetBody(string.Format(SOAP, System.Security.SecurityElement.Escape(exchangeVersion), conflictResolution, System.Security.SecurityElement.Escape(folderId), System.Security.SecurityElement.Escape(folderChangeKey), updateFields, impersonation));
@@ -123,15 +123,15 @@ namespace ceo190K {
       int x = 0;
       // The loop stops at the number of fieldname entries, so other field inputs at higher
       // positions are never read.
-      while (x < O.CountInput("fieldname")) {
+      while (x < Context.CountInput("fieldname")) {
         string updateField = "t:SetFolderField[" + x + "]";
         string urifield = "";
         string keyattr = "";
-        string fieldIndex = O.GetInputAt("fieldotherindex", x);
-        string fieldXpath = O.GetInputAt("fieldotherxpath", x);
-        string fieldUri = O.GetInputAt("fieldotheruri", x);
-        string fieldValue = O.GetInputAt("fieldvalue", x);
-        string fieldName = O.GetInputAt("fieldname", x);
+        string fieldIndex = Context.GetInputAt("fieldotherindex", x);
+        string fieldXpath = Context.GetInputAt("fieldotherxpath", x);
+        string fieldUri = Context.GetInputAt("fieldotheruri", x);
+        string fieldValue = Context.GetInputAt("fieldvalue", x);
+        string fieldName = Context.GetInputAt("fieldname", x);
 
         // Recurrence_Type and Recurrence_Duration are skipped; this is a substring test, so any
         // name that is part of that text, such as "Type" or an empty name, is skipped too.
