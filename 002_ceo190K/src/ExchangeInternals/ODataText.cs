@@ -212,11 +212,11 @@ namespace ceo190K {
 				}
 			} else {
 				XmlEventReader xml = new XmlEventReader();
-				xml.JG(content);
+				xml.LoadDocument(content);
 				foreach (string path in new string[] { "/error/message", "/error/innererror/message", "/entry/content/properties/error/message", "/entry/content/properties/error/innererror/message", "/feed/error/message", "/feed/error/innererror/message", "/error/code", "/error/innererror/code", "/error/error_code" }) {
-					if (xml.JQ(path)) {
-						xml.D(path);
-						values[path] = xml.j();
+					if (xml.HasPath(path)) {
+						xml.Select(path);
+						values[path] = xml.SelectedText();
 					}
 				}
 			}

@@ -15,10 +15,10 @@ namespace ceo190K {
 	}
 
 	/// <summary>
-	/// An XML reader that takes its text in chunks (Q) and reports each complete tag and text run to
-	/// its handler (L); while a start tag is reported its attributes are read with S (count), K and m
-	/// (name and value by place) and B (value by name). JG reads a whole document, JQ asks whether a
-	/// path (/a/b) is in it, D selects a path and j gives the selected element's text.
+	/// An XML reader that takes its text in chunks (Feed) and reports each complete tag and text run to
+	/// its handler (SetHandler); while a start tag is reported its attributes are read with AttributeCount,
+	/// AttributeName and AttributeValue (by place) and Attribute (by name). LoadDocument reads a whole document,
+	/// HasPath asks whether a path (/a/b) is in it, Select selects a path and SelectedText gives the selected element's text.
 	/// </summary>
 	internal class XmlEventReader {
 		private IXmlEventHandler handler;
@@ -31,22 +31,22 @@ namespace ceo190K {
 		private string selected = "";
 		private string selectedPath = "";
 
-		public void L(IXmlEventHandler target) { handler = target; }
+		public void SetHandler(IXmlEventHandler target) { handler = target; }
 		/// <summary>Whether to validate, whether to keep whitespace: the reader does neither.</summary>
-		public void Q(bool validate) { }
-		public void r(bool keepWhitespace) { }
+		public void SetValidate(bool validate) { }
+		public void SetKeepWhitespace(bool keepWhitespace) { }
 		/// <summary>A "Name=Value" setting (Charset, CacheContent): the text comes decoded, so they change nothing here.</summary>
-		public void JL(string setting) { }
-		public void W() {
+		public void SetConfig(string setting) { }
+		public void Reset() {
 			pending.Length = 0;
 			open.Clear();
 			attributes.Clear();
 		}
 
-		public int S() { return attributes.Count; }
-		public string K(int index) { return attributes[index].Key; }
-		public string m(int index) { return attributes[index].Value; }
-		public string B(string name) {
+		public int AttributeCount() { return attributes.Count; }
+		public string AttributeName(int index) { return attributes[index].Key; }
+		public string AttributeValue(int index) { return attributes[index].Value; }
+		public string Attribute(string name) {
 			foreach (KeyValuePair<string, string> attribute in attributes) {
 				if (attribute.Key == name) {
 					return attribute.Value;
@@ -62,40 +62,40 @@ namespace ceo190K {
 		}
 
 		/// <summary>Takes a chunk and reports what is complete.</summary>
-		public void Q(char[] buffer, int offset, int count) {
+		public void Feed(char[] buffer, int offset, int count) {
 			pending.Append(buffer, offset, count);
 			Read();
 		}
 
-		/// <summary>Reads a whole document into its paths and texts (for JQ, D and j).</summary>
-		public void JG(string text) {
+		/// <summary>Reads a whole document into its paths and texts (for HasPath, Select and SelectedText).</summary>
+		public void LoadDocument(string text) {
 			Dictionary<string, string> texts = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
 			children = new Dictionary<string, List<string>>(StringComparer.OrdinalIgnoreCase);
 			IXmlEventHandler keep = handler;
 			Collector collector = new Collector(texts, children);
 			handler = collector;
-			W();
+			Reset();
 			pending.Append(text ?? "");
 			Read();
 			handler = keep;
 			document = texts;
 		}
-		public bool JQ(string path) { return document != null && document.ContainsKey(path); }
-		public void D(string path) {
+		public bool HasPath(string path) { return document != null && document.ContainsKey(path); }
+		public void Select(string path) {
 			string text;
 			selectedPath = path == "/" ? "" : path;
 			selected = document != null && document.TryGetValue(path, out text) ? text : "";
 		}
-		public string j() { return selected; }
+		public string SelectedText() { return selected; }
 		/// <summary>The count, names and texts of the selected element's children.</summary>
-		public int u() {
+		public int ChildCount() {
 			List<string> names;
 			return children != null && children.TryGetValue(selectedPath, out names) ? names.Count : 0;
 		}
-		public string x(int index) { return children[selectedPath][index]; }
-		public string S(int index) {
+		public string ChildName(int index) { return children[selectedPath][index]; }
+		public string ChildText(int index) {
 			string text;
-			return document.TryGetValue(selectedPath + "/" + x(index), out text) ? text : "";
+			return document.TryGetValue(selectedPath + "/" + ChildName(index), out text) ? text : "";
 		}
 
 		private sealed class Collector : IXmlEventHandler {

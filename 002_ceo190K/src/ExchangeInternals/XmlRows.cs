@@ -31,7 +31,7 @@ namespace ceo190K {
 
 		public XmlRowReader(OperationContext settings) {
 			this.settings = settings;
-			parser.L(this);
+			parser.SetHandler(this);
 		}
 
 		/// <summary>Whether the values outside the rows go to the rows.</summary>
@@ -50,9 +50,9 @@ namespace ceo190K {
 		}
 		public void I(string document) {
 			char[] chars = (document ?? "").ToCharArray();
-			parser.Q(chars, 0, chars.Length);
+			parser.Feed(chars, 0, chars.Length);
 		}
-		public void Q(char[] buffer, int offset, int length) { parser.Q(buffer, offset, length); }
+		public void Q(char[] buffer, int offset, int length) { parser.Feed(buffer, offset, length); }
 
 		/// <summary>Publishes the rows read.</summary>
 		public void ev() {
@@ -86,12 +86,12 @@ namespace ceo190K {
 				rowPath = path;
 				row = new ObjectList();
 			}
-			for (int i = 0; i < parser.S(); i++) {
-				string attribute = Local(parser.K(i));
-				Value(path + "@" + attribute, parser.m(i), false);
+			for (int i = 0; i < parser.AttributeCount(); i++) {
+				string attribute = Local(parser.AttributeName(i));
+				Value(path + "@" + attribute, parser.AttributeValue(i), false);
 			}
-			if (Local(qualifiedName) == "link" && parser.B("rel") == "next" && (row == null)) {
-				o = parser.B("href") ?? "";
+			if (Local(qualifiedName) == "link" && parser.Attribute("rel") == "next" && (row == null)) {
+				o = parser.Attribute("href") ?? "";
 			}
 		}
 

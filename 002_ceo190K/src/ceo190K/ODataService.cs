@@ -767,10 +767,10 @@ namespace ceo190K {
                         request.SetUrl(originalUrl);
                         string contextInfo = new HttpRequestRunner().m(contextRequest);
                         XmlEventReader xml = new XmlEventReader();
-                        xml.JG(contextInfo);
-                        if(xml.JQ("/GetContextWebInformation/FormDigestValue")) {
-                            xml.D("/GetContextWebInformation/FormDigestValue");
-                            request.SetHeader("X-RequestDigest",xml.j());
+                        xml.LoadDocument(contextInfo);
+                        if(xml.HasPath("/GetContextWebInformation/FormDigestValue")) {
+                            xml.Select("/GetContextWebInformation/FormDigestValue");
+                            request.SetHeader("X-RequestDigest",xml.SelectedText());
                         }
                     }
                 }

@@ -53,10 +53,10 @@ namespace ceo190K {
 		public TablesFeedReader(OperationContext reader) {
 			Context = reader;
 			xmlParser = new XmlEventReader();
-			xmlParser.L(this);
-			xmlParser.Q(false);
-			xmlParser.r(false);
-			xmlParser.JL("CacheContent=false");
+			xmlParser.SetHandler(this);
+			xmlParser.SetValidate(false);
+			xmlParser.SetKeepWhitespace(false);
+			xmlParser.SetConfig("CacheContent=false");
 			jsonParser = new JsonEventReader();
 			jsonParser.V(this);
 			jsonParser.M(false);
@@ -68,7 +68,7 @@ namespace ceo190K {
 		/// </summary>
 		/// <param name="charset"></param>
 		public void at(string charset) {
-			xmlParser.JL("Charset=" + charset);
+			xmlParser.SetConfig("Charset=" + charset);
 			jsonParser.H("Charset=" + charset);
 		}
 
@@ -141,13 +141,13 @@ namespace ceo190K {
 						if (!p) {
 							// Only the characters between offset and offset + length are appended.
 							contentBuffer.Append(new string(buffer, offset, length));
-							xmlParser.Q(buffer, offset, length);
+							xmlParser.Feed(buffer, offset, length);
 						} else {
 							// Before a root is seen the chunk is parsed first; it is buffered only
 							// if that parse moved feedState off -1.
 							p = !(feedState == -1);
 							if (!p) {
-								xmlParser.Q(buffer, offset, length);
+								xmlParser.Feed(buffer, offset, length);
 								p = feedState == -1;
 								if (!p) {
 									contentBuffer.Append(new string(buffer, offset, length));
@@ -242,7 +242,7 @@ namespace ceo190K {
 			documentKind = 0;
 			entities.Clear();
 			currentEntity = null;
-			xmlParser.W();
+			xmlParser.Reset();
 			jsonParser.G();
 		}
 
@@ -489,12 +489,12 @@ namespace ceo190K {
 					p = !path.Equals("/service/workspace/collection") && !path.Equals("/service/workspace/singleton") && !path.Equals("/service/workspace/function-import");
 					if (!p) {
 						FeedTableEntry entity = new FeedTableEntry();
-						for (int index = 0; index < xmlParser.S(); index++) {
-							string name = xmlParser.K(index);
-							string value = xmlParser.m(index);
+						for (int index = 0; index < xmlParser.AttributeCount(); index++) {
+							string name = xmlParser.AttributeName(index);
+							string value = xmlParser.AttributeValue(index);
 							entity.p.Put(name, value);
 						}
-						string href = xmlParser.B("href");
+						string href = xmlParser.Attribute("href");
 						// Relative hrefs are prefixed with J; any value starting with "http" is
 						// kept as is.
 						p = href.StartsWith("http");
@@ -502,7 +502,7 @@ namespace ceo190K {
 							href = ServiceRoot + href;
 						}
 						entity.P = href;
-						entity.G = xmlParser.B("name");
+						entity.G = xmlParser.Attribute("name");
 						p = !elementName.ToLower().Equals("collection");
 						if (!p) {
 							entity.O = "EntitySet";

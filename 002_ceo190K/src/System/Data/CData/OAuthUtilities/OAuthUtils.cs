@@ -678,15 +678,15 @@ namespace System.Data.CData.OAuthUtilities {
 			//XML
 			}else if (strResp.StartsWith("<"))
 			{
-				XMLObjHandler.W();
-				XMLObjHandler.Q(true);
-				XMLObjHandler.JL("StringProcessingOptions=1");
-				XMLObjHandler.JG(strResp);
-				XMLObjHandler.D("/");
+				XMLObjHandler.Reset();
+				XMLObjHandler.SetValidate(true);
+				XMLObjHandler.SetConfig("StringProcessingOptions=1");
+				XMLObjHandler.LoadDocument(strResp);
+				XMLObjHandler.Select("/");
 
-				for (int i = 0; i < XMLObjHandler.u(); i++) {
-					String Key = XMLObjHandler.x(i);
-					String Value = XMLObjHandler.S(i);
+				for (int i = 0; i < XMLObjHandler.ChildCount(); i++) {
+					String Key = XMLObjHandler.ChildName(i);
+					String Value = XMLObjHandler.ChildText(i);
 					m_Hashtable.Add(new OAuthParameter(Key,Value, false));
 				}
 
