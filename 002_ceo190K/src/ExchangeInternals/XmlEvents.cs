@@ -5,12 +5,12 @@ using System.Text;
 
 namespace ceo190K {
 	/// <summary>
-	/// The events of the XML reader (XmlEventReader): U starts an element (namespace, prefix, qualified name,
-	/// whether it is empty), i ends it, M gives a text run (entities decoded).
+	/// The events of the XML reader (XmlEventReader): StartElement starts an element (namespace, prefix, qualified name,
+	/// whether it is empty), EndElement ends it, M gives a text run (entities decoded).
 	/// </summary>
 	internal interface IXmlEventHandler {
-		void U(string uri, string prefix, string qualifiedName, bool isEmpty);
-		void i(string uri, string prefix, string qualifiedName, bool isEmpty);
+		void StartElement(string uri, string prefix, string qualifiedName, bool isEmpty);
+		void EndElement(string uri, string prefix, string qualifiedName, bool isEmpty);
 		void M(string text);
 	}
 
@@ -103,7 +103,7 @@ namespace ceo190K {
 			private readonly Dictionary<string, List<string>> children;
 			private string path = "";
 			public Collector(Dictionary<string, string> texts, Dictionary<string, List<string>> children) { this.texts = texts; this.children = children; }
-			public void U(string uri, string prefix, string qualifiedName, bool isEmpty) {
+			public void StartElement(string uri, string prefix, string qualifiedName, bool isEmpty) {
 				int colon = qualifiedName.IndexOf(':');
 				string name = colon >= 0 ? qualifiedName.Substring(colon + 1) : qualifiedName;
 				List<string> names;
@@ -116,7 +116,7 @@ namespace ceo190K {
 					texts[path] = "";
 				}
 			}
-			public void i(string uri, string prefix, string qualifiedName, bool isEmpty) {
+			public void EndElement(string uri, string prefix, string qualifiedName, bool isEmpty) {
 				path = path.Substring(0, path.LastIndexOf('/'));
 			}
 			public void M(string text) {
@@ -169,7 +169,7 @@ namespace ceo190K {
 					if (open.Count > 0) {
 						open.RemoveAt(open.Count - 1);
 					}
-					handler.i(Uri(name), Prefix(name), name, false);
+					handler.EndElement(Uri(name), Prefix(name), name, false);
 					continue;
 				}
 				bool empty = tag.EndsWith("/");
@@ -177,9 +177,9 @@ namespace ceo190K {
 					tag = tag.Substring(0, tag.Length - 1);
 				}
 				string element = Attributes(tag);
-				handler.U(Uri(element), Prefix(element), element, empty);
+				handler.StartElement(Uri(element), Prefix(element), element, empty);
 				if (empty) {
-					handler.i(Uri(element), Prefix(element), element, true);
+					handler.EndElement(Uri(element), Prefix(element), element, true);
 				} else {
 					open.Add(element);
 				}

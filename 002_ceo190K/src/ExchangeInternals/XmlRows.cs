@@ -79,7 +79,7 @@ namespace ceo190K {
 			return colon >= 0 ? name.Substring(colon + 1) : name;
 		}
 
-		public void U(string uri, string prefix, string qualifiedName, bool isEmpty) {
+		public void StartElement(string uri, string prefix, string qualifiedName, bool isEmpty) {
 			path += "/" + Local(qualifiedName);
 			text = "";
 			if (row == null && repeats.Contains(path)) {
@@ -95,7 +95,7 @@ namespace ceo190K {
 			}
 		}
 
-		public void i(string uri, string prefix, string qualifiedName, bool isEmpty) {
+		public void EndElement(string uri, string prefix, string qualifiedName, bool isEmpty) {
 			if (row != null && path == rowPath) {
 				rows.Add(row);
 				row = null;

@@ -320,7 +320,7 @@ namespace ceo190K {
         public void eF(string name, string value) {
         }
 
-        public void U(string uri, string localName, string qualifiedName, bool isEmpty) {
+        public void StartElement(string uri, string localName, string qualifiedName, bool isEmpty) {
             try {
                 if (parseError != null) {
                     return;
@@ -618,7 +618,7 @@ namespace ceo190K {
             }
         }
 
-        public void i(string uri, string localName, string qualifiedName, bool isEmpty) {
+        public void EndElement(string uri, string localName, string qualifiedName, bool isEmpty) {
             try {
                 qualifiedName = StripPrefix(qualifiedName);
                 if (getAnnotations && qualifiedName.Equals("EnumMember") && !AL.IsNullOrEmpty(currentText) && AL.EqualsIgnoreCase(currentPath, "/edmx/dataservices/schema/entitytype/property/annotation/enummember")) {

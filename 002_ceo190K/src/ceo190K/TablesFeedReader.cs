@@ -355,7 +355,7 @@ namespace ceo190K {
 				currentEntity.G = rows.Size() == 0 ? StringHelpers.Substring(ServiceRoot,
 					ServiceRoot.LastIndexOf('/') + 1) : rows.Get(0).GetAttribute("name");
 				// One trailing slash is dropped so the href matches the form of parsed entity
-				// hrefs for the duplicate check in U().
+				// hrefs for the duplicate check in StartElement().
 				currentEntity.P = ServiceRoot.EndsWith("/") ? StringHelpers.Substring(ServiceRoot, 0, ServiceRoot.Length - 1) : ServiceRoot;
 				currentEntity.O = documentKind == 2 ? "Singleton" : "EntitySet";
 			} else {
@@ -450,7 +450,7 @@ namespace ceo190K {
 		/// <param name="prefix"></param>
 		/// <param name="elementName"></param>
 		/// <param name="isEmpty"></param>
-		public void U(string uri, string prefix,
+		public void StartElement(string uri, string prefix,
 		                     string elementName,
 		                     bool isEmpty) {
 			try {
@@ -542,7 +542,7 @@ namespace ceo190K {
 		/// <param name="prefix"></param>
 		/// <param name="elementName"></param>
 		/// <param name="isEmpty"></param>
-		public void i(string uri, string prefix, string elementName,
+		public void EndElement(string uri, string prefix, string elementName,
 		                     bool isEmpty) {
 			try {
 				bool p = documentKind == 0;
@@ -558,7 +558,7 @@ namespace ceo190K {
 				string path = currentPath.ToLower();
 				p = !path.Equals("/service/workspace/collection/title") && !path.Equals("/service/workspace/singleton/title") && !path.Equals("/service/workspace/function-import/title");
 				if (!p) {
-					// The title belongs to the entity added last in U(); its text also becomes the
+					// The title belongs to the entity added last in StartElement(); its text also becomes the
 					// name when no name attribute was given.
 					FeedTableEntry component = entities.W();
 					p = !AL.IsNullOrEmpty(component.G);
