@@ -79,7 +79,7 @@ namespace ceo190K {
 				}
 			}
 
-			context.Run((IOperation)new ODataDeleteLinkOperation(), Input, (IItemSink)this);
+			context.Run(new ODataDeleteLinkOperation(), Input, this);
 		}
 		public string Describe() {
 			return "";

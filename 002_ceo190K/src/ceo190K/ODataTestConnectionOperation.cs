@@ -14,7 +14,7 @@ namespace ceo190K {
 				Input.AddIndexed("header:value", "Fetch");
 			}
 
-			context.Run((IOperation)new ODataServiceDocumentOperation(), Input, (IItemSink)this);
+			context.Run(new ODataServiceDocumentOperation(), Input, this);
 			check = m;
 			if (!check) {
 				throw ODataErrors.V("Test Connection", "Unrecognized response from the server.", new object[0]);
