@@ -4,15 +4,15 @@ using System.Text;
 
 namespace ceo190K {
 	/// <summary>
-	/// The events of the JSON reader (JsonEventReader): s starts a member (its name; "" for an array item; "{" and
-	/// "[" for an object or array when they are reported), M gives a value's text as it stands in the
-	/// document (strings without their quotes, still escaped), g ends what s started ("}" and "]").
+	/// The events of the JSON reader (JsonEventReader): StartMember starts a member (its name; "" for an array item; "{" and
+	/// "[" for an object or array when they are reported), Text gives a value's text as it stands in the
+	/// document (strings without their quotes, still escaped), EndMember ends what StartMember started ("}" and "]").
 	/// The document itself is the member "json".
 	/// </summary>
 	internal interface IJsonReaderEvents {
-		void s(string name);
-		void M(string text);
-		void g(string name);
+		void StartMember(string name);
+		void Text(string text);
+		void EndMember(string name);
 	}
 
 	/// <summary>
@@ -31,7 +31,7 @@ namespace ceo190K {
 		private readonly StringBuilder pending = new StringBuilder();
 		private readonly List<Frame> frames = new List<Frame>();
 		private bool started = false;
-		/// <summary>Whether the value M gave last was a string.</summary>
+		/// <summary>Whether the value Text gave last was a string.</summary>
 		internal bool quoted = false;
 
 		public void V(IJsonReaderEvents target) { handler = target; }
@@ -77,7 +77,7 @@ namespace ceo190K {
 					} else {
 						BeginValue();
 						quoted = true;
-						handler.M(raw);
+						handler.Text(raw);
 						EndValue();
 					}
 					continue;
@@ -113,7 +113,7 @@ namespace ceo190K {
 				}
 				BeginValue();
 				quoted = false;
-				handler.M(text.Substring(i, stop - i));
+				handler.Text(text.Substring(i, stop - i));
 				EndValue();
 				i = stop;
 			}
@@ -125,11 +125,11 @@ namespace ceo190K {
 		}
 
 		private void Start(string name) {
-			handler.s(name);
+			handler.StartMember(name);
 		}
 
 		private void End(string name) {
-			handler.g(name);
+			handler.EndMember(name);
 		}
 
 		/// <summary>Before a value: the document starts the member "json", an array its item.</summary>

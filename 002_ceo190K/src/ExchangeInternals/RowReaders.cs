@@ -105,7 +105,7 @@ namespace ceo190K {
 			return name.IndexOf('.') >= 0 || name.IndexOf('@') >= 0 ? "[" + name + "]" : name;
 		}
 
-		public virtual void s(string name) {
+		public virtual void StartMember(string name) {
 			string path = aio.ToString();
 			if (captureDepth >= 0) {
 				Capture(name, true);
@@ -137,7 +137,7 @@ namespace ceo190K {
 			hasValue = false;
 		}
 
-		public virtual void M(string text) {
+		public virtual void Text(string text) {
 			if (captureDepth >= 0) {
 				Capture(text, false);
 				return;
@@ -147,7 +147,7 @@ namespace ceo190K {
 			hasValue = true;
 		}
 
-		public virtual void g(string name) {
+		public virtual void EndMember(string name) {
 			if (captureDepth >= 0) {
 				if (name == "}" || name == "]") {
 					Capture(name, true);
@@ -299,7 +299,7 @@ namespace ceo190K {
 			}
 		}
 		public void j(OrderedNameMap collections) { ch(collections); }
-		/// <summary>Whether "}" ends are reported to g.</summary>
+		/// <summary>Whether "}" ends are reported to EndMember.</summary>
 		public void C(bool value) { aja = value; }
 		/// <summary>A reading option of the stream reader (multiple documents in one text) that a single response does not need.</summary>
 		public void m(bool value) { }

@@ -6,12 +6,12 @@ using System.Text;
 namespace ceo190K {
 	/// <summary>
 	/// The events of the XML reader (XmlEventReader): StartElement starts an element (namespace, prefix, qualified name,
-	/// whether it is empty), EndElement ends it, M gives a text run (entities decoded).
+	/// whether it is empty), EndElement ends it, Text gives a text run (entities decoded).
 	/// </summary>
 	internal interface IXmlEventHandler {
 		void StartElement(string uri, string prefix, string qualifiedName, bool isEmpty);
 		void EndElement(string uri, string prefix, string qualifiedName, bool isEmpty);
-		void M(string text);
+		void Text(string text);
 	}
 
 	/// <summary>
@@ -119,7 +119,7 @@ namespace ceo190K {
 			public void EndElement(string uri, string prefix, string qualifiedName, bool isEmpty) {
 				path = path.Substring(0, path.LastIndexOf('/'));
 			}
-			public void M(string text) {
+			public void Text(string text) {
 				if (path.Length > 0) {
 					texts[path] = texts[path] + text;
 				}
@@ -137,7 +137,7 @@ namespace ceo190K {
 					}
 					string run = text.Substring(i, next - i);
 					if (open.Count > 0 && run.Length > 0) {
-						handler.M(WebUtility.HtmlDecode(run));
+						handler.Text(WebUtility.HtmlDecode(run));
 					}
 					i = next;
 					continue;
@@ -151,7 +151,7 @@ namespace ceo190K {
 				if (string.CompareOrdinal(text, i, "<![CDATA[", 0, 9) == 0) {
 					int close = text.IndexOf("]]>", i, StringComparison.Ordinal);
 					if (close < 0) break;
-					handler.M(text.Substring(i + 9, close - i - 9));
+					handler.Text(text.Substring(i + 9, close - i - 9));
 					i = close + 3;
 					continue;
 				}

@@ -106,7 +106,7 @@ namespace ceo190K {
 			path = path.Substring(0, path.LastIndexOf('/'));
 		}
 
-		public void M(string value) { text += value; }
+		public void Text(string value) { text += value; }
 
 		private void Value(string at, string value, bool element) {
 			string column = (string)map.Get(at);

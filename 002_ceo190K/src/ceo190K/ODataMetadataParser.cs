@@ -289,7 +289,7 @@ namespace ceo190K {
             return type;
         }
 
-        public void M(string text) {
+        public void Text(string text) {
             currentText = text;
         }
 

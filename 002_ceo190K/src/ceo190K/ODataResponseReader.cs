@@ -840,7 +840,7 @@ namespace ceo190K {
             RowCount = ail.Size();
             this.A();
         }
-        public void g(string name) {
+        public void EndMember(string name) {
             // A top-level next link is kept as NextLink. Nested links are collected in one string
             // that starts with "rabbithole=" and uses "|" between links. For example, two nested
             // links give "rabbithole=a|b".
@@ -857,7 +857,7 @@ namespace ceo190K {
             if ((aja && ("}").Equals(name))) {
                 reachedObjectEnd = true;
             }
-            base.g(name);
+            base.EndMember(name);
         }
         public bool x() {
             return reachedObjectEnd;

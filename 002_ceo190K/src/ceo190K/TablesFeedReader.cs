@@ -367,7 +367,7 @@ namespace ceo190K {
 		/// Read a chuck of payload contnent and adds the chunk to a string buffer for later processing
 		/// </summary>
 		/// <param name="text"></param>
-		public void M(string text) {
+		public void Text(string text) {
 			try {
 				// Text is gathered only while documentKind is 0; once a feed or entry root is
 				// found it is ignored.
@@ -583,7 +583,7 @@ namespace ceo190K {
 		/// Track the current node events for tracking queries
 		/// </summary>
 		/// <param name="name"></param>
-		public void s(string name) {
+		public void StartMember(string name) {
 			try {
 				bool p = !(lastError == null);
 				if (!p) {
@@ -608,7 +608,7 @@ namespace ceo190K {
 		/// Track the end of the current node events for tracking queries
 		/// </summary>
 		/// <param name="name"></param>
-		public void g(string name) {
+		public void EndMember(string name) {
 			try {
 				// Children of value items fill the entity added last; name and tablename both set
 				// its name.
