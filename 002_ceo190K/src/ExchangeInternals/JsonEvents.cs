@@ -16,8 +16,8 @@ namespace ceo190K {
 	}
 
 	/// <summary>
-	/// A JSON reader that takes its text in chunks (j) and reports it to its handler (V) as far as
-	/// it is complete (h); M(false) leaves out the "{" and "[" events; G starts over.
+	/// A JSON reader that takes its text in chunks (Feed) and reports it to its handler (SetHandler) as far as
+	/// it is complete (Parse); SetReportBrackets(false) leaves out the "{" and "[" events; Reset starts over.
 	/// </summary>
 	internal class JsonEventReader {
 		private sealed class Frame {
@@ -34,21 +34,21 @@ namespace ceo190K {
 		/// <summary>Whether the value Text gave last was a string.</summary>
 		internal bool quoted = false;
 
-		public void V(IJsonReaderEvents target) { handler = target; }
-		public void M(bool reportBrackets) { brackets = reportBrackets; }
+		public void SetHandler(IJsonReaderEvents target) { handler = target; }
+		public void SetReportBrackets(bool reportBrackets) { brackets = reportBrackets; }
 		/// <summary>A "Name=Value" setting (Charset, CacheContent): the text comes decoded, so they change nothing here.</summary>
-		public void H(string setting) { }
-		public void j(char[] buffer, int offset, int length) { pending.Append(buffer, offset, length); }
-		public void j(string text) { pending.Append(text); }
-		public void G() {
+		public void SetConfig(string setting) { }
+		public void Feed(char[] buffer, int offset, int length) { pending.Append(buffer, offset, length); }
+		public void Feed(string text) { pending.Append(text); }
+		public void Reset() {
 			pending.Length = 0;
 			frames.Clear();
 			started = false;
 		}
 
 		/// <summary>Reads the complete tokens of the text taken so far; with end, a trailing literal too.</summary>
-		public void h() { Read(false); }
-		public void h(bool end) { Read(end); }
+		public void Parse() { Read(false); }
+		public void Parse(bool end) { Read(end); }
 
 		private void Read(bool end) {
 			int i = 0;

@@ -54,7 +54,7 @@ namespace ceo190K {
 
 		public JsonRowReader(OperationContext settings) {
 			this.settings = settings;
-			parser.V(this);
+			parser.SetHandler(this);
 		}
 
 		public void f(int readMode) { mode = readMode; }
@@ -74,17 +74,17 @@ namespace ceo190K {
 		public void L(string contentType) { }
 		public void H(string charset) { }
 		public void N(string text) {
-			parser.j(text);
-			parser.h();
+			parser.Feed(text);
+			parser.Parse();
 		}
 		public void J(char[] buffer, int offset, int length) {
-			parser.j(buffer, offset, length);
-			parser.h();
+			parser.Feed(buffer, offset, length);
+			parser.Parse();
 		}
 
 		/// <summary>Reads the rest and publishes the rows.</summary>
 		public void x() {
-			parser.h(true);
+			parser.Parse(true);
 			Publish(ail, documentValues ? outside : null, aik, settings, owner);
 			ail = new ObjectList();
 			outside.Clear();

@@ -58,9 +58,9 @@ namespace ceo190K {
 			xmlParser.SetKeepWhitespace(false);
 			xmlParser.SetConfig("CacheContent=false");
 			jsonParser = new JsonEventReader();
-			jsonParser.V(this);
-			jsonParser.M(false);
-			jsonParser.H("CacheContent=false");
+			jsonParser.SetHandler(this);
+			jsonParser.SetReportBrackets(false);
+			jsonParser.SetConfig("CacheContent=false");
 		}
 
 		/// <summary>
@@ -69,7 +69,7 @@ namespace ceo190K {
 		/// <param name="charset"></param>
 		public void at(string charset) {
 			xmlParser.SetConfig("Charset=" + charset);
-			jsonParser.H("Charset=" + charset);
+			jsonParser.SetConfig("Charset=" + charset);
 		}
 
 		/// <summary>
@@ -130,8 +130,8 @@ namespace ceo190K {
 			if (!p) {
 				p = !Format.Equals("JSON");
 				if (!p) {
-					jsonParser.j(buffer, offset, length);
-					jsonParser.h();
+					jsonParser.Feed(buffer, offset, length);
+					jsonParser.Parse();
 				} else {
 					p = !Format.Equals("XML");
 					if (!p) {
@@ -243,7 +243,7 @@ namespace ceo190K {
 			entities.Clear();
 			currentEntity = null;
 			xmlParser.Reset();
-			jsonParser.G();
+			jsonParser.Reset();
 		}
 
 		/// <summary>
