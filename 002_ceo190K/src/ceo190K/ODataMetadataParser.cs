@@ -5,7 +5,7 @@ using ceo190K;
 namespace ceo190K {
     internal class ODataMetadataParser : ODataService, IResponseReader, IXmlEventHandler {
         private bool includeEntityTypes;
-        internal XmlEventReader B = null;
+        internal XmlEventReader XmlReader = null;
         private string currentPath = "";
         private string currentText = "";
         private ObjectList pendingComplexTypes = new ObjectList();
@@ -47,11 +47,11 @@ namespace ceo190K {
             metadata.K = url;
             getAnnotations = AL.ParseBool(settings.GetInput("getannotations"), false);
             getFunctions = AL.ParseBool(settings.GetInput("getfunctions"), false);
-            B = new XmlEventReader();
-            B.SetHandler(this);
-            B.SetValidate(false);
-            B.SetKeepWhitespace(false);
-            B.SetConfig("CacheContent=false");
+            XmlReader = new XmlEventReader();
+            XmlReader.SetHandler(this);
+            XmlReader.SetValidate(false);
+            XmlReader.SetKeepWhitespace(false);
+            XmlReader.SetConfig("CacheContent=false");
         }
 
         public void Y(bool value) {
@@ -59,7 +59,7 @@ namespace ceo190K {
         }
 
         public void at(string charset) {
-            B.SetConfig("Charset=" + charset);
+            XmlReader.SetConfig("Charset=" + charset);
         }
 
         public void aU(string value) {
@@ -99,7 +99,7 @@ namespace ceo190K {
                 return;
             }
             if (this.contentType.Equals("XML")) {
-                B.Feed(buffer, offset, count);
+                XmlReader.Feed(buffer, offset, count);
             } else {
                 parseError = OperationErrors.Create("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[] { this.contentType });
             }
@@ -327,7 +327,7 @@ namespace ceo190K {
                 }
                 currentPath = currentPath + "/" + StripPrefix(qualifiedName);
                 if (AL.EqualsIgnoreCase(currentPath, "/edmx")) {
-                    string version = B.Attribute("Version");
+                    string version = XmlReader.Attribute("Version");
                     if (!AL.IsNullOrEmpty(version) && version.Equals("4.0")) {
                         ODataVersion = 4d;
                         Log(8, "Set detected ODataVersion based on $metadata to: " + ODataVersion);
@@ -335,8 +335,8 @@ namespace ceo190K {
                 } else if (AL.EqualsIgnoreCase(currentPath, "/edmx/dataservices")) {
                     double dataServiceVersion = -1d;
                     double maxDataServiceVersion = -1d;
-                    string versionText = B.Attribute("DataServiceVersion");
-                    string maxVersionText = B.Attribute("MaxDataServiceVersion");
+                    string versionText = XmlReader.Attribute("DataServiceVersion");
+                    string maxVersionText = XmlReader.Attribute("MaxDataServiceVersion");
                     if (!AL.IsNullOrEmpty(versionText)) {
                         dataServiceVersion = AL.ParseDouble(versionText, dataServiceVersion, System.Globalization.CultureInfo.InvariantCulture);
                     }
@@ -352,57 +352,57 @@ namespace ceo190K {
                     Log(8, "Set detected ODataVersion based on $metadata to: " + ODataVersion);
                 } else if (qualifiedName.Equals("Schema")) {
                     EdmSchema schema = new EdmSchema();
-                    schema.I = B.Attribute("Namespace");
-                    schema.C = B.Attribute("Alias");
+                    schema.I = XmlReader.Attribute("Namespace");
+                    schema.C = XmlReader.Attribute("Alias");
                     currentSchema = schema;
                     metadata.U.Add(schema);
                 } else if (qualifiedName.Equals("EntityType")) {
                     EdmEntityType entityType = new EdmEntityType();
-                    entityType.T = AL.ParseBool(B.Attribute("Abstract"), false);
-                    entityType.k = B.Attribute("BaseType");
-                    entityType.M = B.Attribute("Name");
-                    for (int index = 0; index < B.AttributeCount(); index++) {
-                        entityType.dfs.Put(B.AttributeName(index), B.AttributeValue(index));
+                    entityType.T = AL.ParseBool(XmlReader.Attribute("Abstract"), false);
+                    entityType.k = XmlReader.Attribute("BaseType");
+                    entityType.M = XmlReader.Attribute("Name");
+                    for (int index = 0; index < XmlReader.AttributeCount(); index++) {
+                        entityType.dfs.Put(XmlReader.AttributeName(index), XmlReader.AttributeValue(index));
                     }
                     entityType.G = currentSchema.I;
                     currentEntityType = entityType;
                     currentSchema.B.Put(currentSchema.I + "." + entityType.M, entityType);
                 } else if (qualifiedName.Equals("EntitySet")) {
                     EdmEntitySet entitySet = new EdmEntitySet();
-                    entitySet.H = B.Attribute("EntityType");
-                    entitySet.K = B.Attribute("Name");
+                    entitySet.H = XmlReader.Attribute("EntityType");
+                    entitySet.K = XmlReader.Attribute("Name");
                     currentSchema.O.Add(entitySet);
                     currentSchema.Y.Put(entitySet.H, entitySet);
                 } else if (qualifiedName.Equals("Singleton")) {
                     EdmEntitySet singleton = new EdmEntitySet();
-                    singleton.H = B.Attribute("Type");
-                    singleton.K = B.Attribute("Name");
+                    singleton.H = XmlReader.Attribute("Type");
+                    singleton.K = XmlReader.Attribute("Name");
                     singleton.Q = true;
                     currentSchema.O.Add(singleton);
                 } else if (qualifiedName.Equals("NavigationPropertyBinding")) {
                     EdmEntitySet entitySet = currentSchema.O.j(currentSchema.O.V() - 1);
-                    entitySet.d.Put(B.Attribute("Path"), B.Attribute("Target"));
+                    entitySet.d.Put(XmlReader.Attribute("Path"), XmlReader.Attribute("Target"));
                 } else if (getFunctions && qualifiedName.Equals("Function") || qualifiedName.Equals("Action")) {
                     EdmFunction function = new EdmFunction();
-                    function.N = B.Attribute("Name");
-                    function.F = B.Attribute("EntitySetPath");
+                    function.N = XmlReader.Attribute("Name");
+                    function.F = XmlReader.Attribute("EntitySetPath");
                     function.W = qualifiedName.Equals("Action");
-                    string isBound = B.Attribute("IsBound");
+                    string isBound = XmlReader.Attribute("IsBound");
                     if (!AL.IsNullOrEmpty(isBound)) {
                         function.l = AL.ParseBool(isBound, function.s);
                     }
                     currentSchema.K.Add(function);
                 } else if (currentPath.EndsWith("/EntityContainer/Annotation")) {
-                    if ("Org.OData.Aggregation.V1.ApplySupported".Equals(B.Attribute("Term"))) {
+                    if ("Org.OData.Aggregation.V1.ApplySupported".Equals(XmlReader.Attribute("Term"))) {
                         capabilities.P = true;
                     }
                 } else if (capabilities.P && currentPath.EndsWith("/EntityContainer/Annotation/Record/PropertyValue")) {
-                    if ("Transformations".Equals(B.Attribute("Property"))) {
+                    if ("Transformations".Equals(XmlReader.Attribute("Property"))) {
                         inTransformations = true;
                     }
                 } else if (getFunctions && (qualifiedName.Equals("FunctionImport") || qualifiedName.Equals("ActionImport"))) {
                     EdmFunction function = null;
-                    string name = B.Attribute("Name");
+                    string name = XmlReader.Attribute("Name");
                     foreach (EdmFunction existing in currentSchema.K) {
                         if (existing.N.Equals(name) && !existing.l) {
                             function = existing;
@@ -411,22 +411,22 @@ namespace ceo190K {
                     }
                     if (function == null) {
                         function = new EdmFunction();
-                        function.N = B.Attribute("Name");
+                        function.N = XmlReader.Attribute("Name");
                         currentSchema.K.Add(function);
                     }
                     function.Q = true;
                     if (AL.IsNullOrEmpty(function.b)) {
-                        function.b = B.Attribute("ReturnType");
+                        function.b = XmlReader.Attribute("ReturnType");
                     }
                     if (AL.IsNullOrEmpty(function.p)) {
-                        function.p = B.Attribute("EntitySet");
+                        function.p = XmlReader.Attribute("EntitySet");
                     }
                     if (AL.IsNullOrEmpty(function.F)) {
-                        function.F = B.Attribute("EntitySetPath");
+                        function.F = XmlReader.Attribute("EntitySetPath");
                     }
-                    string isBindable = B.Attribute("IsBindable");
-                    string isComposable = B.Attribute("IsComposable");
-                    string isSideEffecting = B.Attribute("IsSideEffecting");
+                    string isBindable = XmlReader.Attribute("IsBindable");
+                    string isComposable = XmlReader.Attribute("IsComposable");
+                    string isSideEffecting = XmlReader.Attribute("IsSideEffecting");
                     if (!AL.IsNullOrEmpty(isBindable)) {
                         function.s = AL.ParseBool(isBindable, function.s);
                     }
@@ -436,24 +436,24 @@ namespace ceo190K {
                     if (!AL.IsNullOrEmpty(isSideEffecting)) {
                         function.W = AL.ParseBool(isSideEffecting, function.W);
                     }
-                    function.Y = B.Attribute("HttpMethod");
+                    function.Y = XmlReader.Attribute("HttpMethod");
                 } else if (getFunctions && qualifiedName.Equals("ReturnType") && (currentPath.EndsWith("FunctionImport/ReturnType") || currentPath.EndsWith("ActionImport/ReturnType") || currentPath.EndsWith("Function/ReturnType") || currentPath.EndsWith("Action/ReturnType"))) {
                     EdmReturnType returnType = new EdmReturnType();
-                    returnType.m = B.Attribute("EntitySet");
-                    returnType.g = B.Attribute("EntitySetPath");
-                    returnType.l = ResolveAlias(B.Attribute("Type"));
+                    returnType.m = XmlReader.Attribute("EntitySet");
+                    returnType.g = XmlReader.Attribute("EntitySetPath");
+                    returnType.l = ResolveAlias(XmlReader.Attribute("Type"));
                     EdmFunction function = currentSchema.K.W();
                     function.b = returnType.l;
                     function.p = returnType.m;
                     function.F = returnType.g;
                 } else if (getFunctions && (qualifiedName.Equals("Parameter") && currentPath.EndsWith("FunctionImport/Parameter") || currentPath.EndsWith("ActionImport/ReturnType") || currentPath.EndsWith("Function/Parameter") || currentPath.EndsWith("Action/Parameter"))) {
                     EdmFunctionParameter parameter = new EdmFunctionParameter();
-                    parameter.K = B.Attribute("Type");
-                    string maxLength = B.Attribute("MaxLength");
-                    string nullable = B.Attribute("Nullable");
-                    string precision = B.Attribute("Precision");
-                    string scale = B.Attribute("Scale");
-                    string srid = B.Attribute("SRID");
+                    parameter.K = XmlReader.Attribute("Type");
+                    string maxLength = XmlReader.Attribute("MaxLength");
+                    string nullable = XmlReader.Attribute("Nullable");
+                    string precision = XmlReader.Attribute("Precision");
+                    string scale = XmlReader.Attribute("Scale");
+                    string srid = XmlReader.Attribute("SRID");
                     if (!AL.IsNullOrEmpty(maxLength)) {
                         parameter.y = AL.ToInt(maxLength);
                     }
@@ -469,49 +469,49 @@ namespace ceo190K {
                     if (!AL.IsNullOrEmpty(srid)) {
                         parameter.dfu = AL.ToInt(srid);
                     }
-                    parameter.r = B.Attribute("Mode");
-                    parameter.e = B.Attribute("Name");
+                    parameter.r = XmlReader.Attribute("Mode");
+                    parameter.e = XmlReader.Attribute("Name");
                     EdmFunction function = currentSchema.K.W();
                     function.K.Add(parameter);
                 } else if (qualifiedName.Equals("Association")) {
                     EdmAssociation association = new EdmAssociation();
-                    association.n = B.Attribute("Name");
+                    association.n = XmlReader.Attribute("Name");
                     currentAssociation = association;
                     currentSchema.dhg.Put(currentSchema.I + "." + association.n, association);
                 } else if (currentPath.EndsWith("Association/End")) {
                     if (currentSchema.dhg.Size() > 0) {
                         EdmAssociationEnd end = new EdmAssociationEnd();
-                        end.b = B.Attribute("Multiplicity");
-                        end.y = B.Attribute("Role");
-                        end.E = ResolveAlias(B.Attribute("Type"));
+                        end.b = XmlReader.Attribute("Multiplicity");
+                        end.y = XmlReader.Attribute("Role");
+                        end.E = ResolveAlias(XmlReader.Attribute("Type"));
                         currentAssociation.a.Add(end);
                     }
                 } else if (currentPath.EndsWith("Association/ReferentialConstraint/Principal")) {
-                    currentAssociation.Q.C = B.Attribute("Role");
+                    currentAssociation.Q.C = XmlReader.Attribute("Role");
                 } else if (currentPath.EndsWith("Association/ReferentialConstraint/Dependent")) {
-                    currentAssociation.Q.M = B.Attribute("Role");
+                    currentAssociation.Q.M = XmlReader.Attribute("Role");
                 } else if (currentPath.EndsWith("Association/ReferentialConstraint/Principal/PropertyRef")) {
-                    currentAssociation.Q.J = B.Attribute("Name");
+                    currentAssociation.Q.J = XmlReader.Attribute("Name");
                 } else if (currentPath.EndsWith("Association/ReferentialConstraint/Dependent/PropertyRef")) {
-                    currentAssociation.Q.u = B.Attribute("Name");
+                    currentAssociation.Q.u = XmlReader.Attribute("Name");
                 } else if (this.includeEntityTypes) {
                     if (qualifiedName.Equals("PropertyRef") && AL.EqualsIgnoreCase(currentPath, "/edmx/dataservices/schema/entitytype/key/propertyref")) {
-                        currentEntityType.h.Add(currentSchema.I + "." + B.Attribute("Name"));
+                        currentEntityType.h.Add(currentSchema.I + "." + XmlReader.Attribute("Name"));
                     } else if (qualifiedName.Equals("Property") && AL.EqualsIgnoreCase(currentPath, "/edmx/dataservices/schema/entitytype/property")) {
                         EdmProperty column = new EdmProperty();
-                        column.u = B.Attribute("Name");
-                        column.e = ODataLiterals.G(B.Attribute("Type"));
-                        column.T = AL.ParseBool(B.Attribute("Nullable"), true);
-                        column.w = B.Attribute("MaxLength");
-                        if (!AL.IsNullOrEmpty(B.Attribute("Scale")) && AL.IsDigits(B.Attribute("Scale"))) {
-                            column.x = AL.ParseInt(B.Attribute("Scale"), column.x);
+                        column.u = XmlReader.Attribute("Name");
+                        column.e = ODataLiterals.G(XmlReader.Attribute("Type"));
+                        column.T = AL.ParseBool(XmlReader.Attribute("Nullable"), true);
+                        column.w = XmlReader.Attribute("MaxLength");
+                        if (!AL.IsNullOrEmpty(XmlReader.Attribute("Scale")) && AL.IsDigits(XmlReader.Attribute("Scale"))) {
+                            column.x = AL.ParseInt(XmlReader.Attribute("Scale"), column.x);
                         }
-                        if (!AL.IsNullOrEmpty(B.Attribute("Precision")) && AL.IsDigits(B.Attribute("Precision"))) {
-                            column.U = AL.ParseInt(B.Attribute("Precision"), column.U);
+                        if (!AL.IsNullOrEmpty(XmlReader.Attribute("Precision")) && AL.IsDigits(XmlReader.Attribute("Precision"))) {
+                            column.U = AL.ParseInt(XmlReader.Attribute("Precision"), column.U);
                         }
-                        for (int index = 0; index < B.AttributeCount(); index++) {
-                            if (propertyAttributes.IndexOf(B.AttributeName(index).ToLower()) == -1) {
-                                column.M.Put(B.AttributeName(index), B.AttributeValue(index));
+                        for (int index = 0; index < XmlReader.AttributeCount(); index++) {
+                            if (propertyAttributes.IndexOf(XmlReader.AttributeName(index).ToLower()) == -1) {
+                                column.M.Put(XmlReader.AttributeName(index), XmlReader.AttributeValue(index));
                             }
                         }
                         if (currentEntityType.h.Contains(currentSchema.I + "." + column.u)) {
@@ -534,8 +534,8 @@ namespace ceo190K {
                             bool onEntityType = AL.EqualsIgnoreCase(currentPath, "/edmx/dataservices/schema/entitytype/annotation");
                             if (onProperty || onEntityType) {
                                 EdmAnnotation annotation = new EdmAnnotation();
-                                for (int index = 0; index < B.AttributeCount(); index++) {
-                                    annotation.x.Put(B.AttributeName(index), B.AttributeValue(index));
+                                for (int index = 0; index < XmlReader.AttributeCount(); index++) {
+                                    annotation.x.Put(XmlReader.AttributeName(index), XmlReader.AttributeValue(index));
                                 }
                                 if (onProperty) {
                                     EdmProperty column = currentEntityType.K.W();
@@ -553,26 +553,26 @@ namespace ceo190K {
                         }
                     } else if (qualifiedName.Equals("NavigationProperty")) {
                         EdmNavigationProperty navigation = new EdmNavigationProperty();
-                        navigation.P = B.Attribute("Name");
+                        navigation.P = XmlReader.Attribute("Name");
                         if (ODataVersion >= 4d) {
-                            if (!AL.IsNullOrEmpty(B.Attribute("containstarget"))) {
-                                navigation.x = AL.ParseBool(B.Attribute("containstarget"), false);
+                            if (!AL.IsNullOrEmpty(XmlReader.Attribute("containstarget"))) {
+                                navigation.x = AL.ParseBool(XmlReader.Attribute("containstarget"), false);
                             }
-                            navigation.H = B.Attribute("Partner");
-                            navigation.R = B.Attribute("Type");
-                            navigation.h = AL.ParseBool(B.Attribute("Nullable"), true);
+                            navigation.H = XmlReader.Attribute("Partner");
+                            navigation.R = XmlReader.Attribute("Type");
+                            navigation.h = AL.ParseBool(XmlReader.Attribute("Nullable"), true);
                         } else {
-                            navigation.n = B.Attribute("ToRole");
-                            navigation.v = B.Attribute("FromRole");
-                            navigation.B = B.Attribute("Relationship");
+                            navigation.n = XmlReader.Attribute("ToRole");
+                            navigation.v = XmlReader.Attribute("FromRole");
+                            navigation.B = XmlReader.Attribute("Relationship");
                         }
                         currentEntityType.U.Add(navigation);
                     } else if (qualifiedName.Equals("ReferentialConstraint")) {
                         if (ODataVersion >= 4d && currentEntityType.U.V() > 0) {
                             EdmNavigationProperty navigation = currentEntityType.U.W();
                             EdmReferentialConstraint constraint = new EdmReferentialConstraint();
-                            constraint.p = B.Attribute("Property");
-                            constraint.F = B.Attribute("ReferencedProperty");
+                            constraint.p = XmlReader.Attribute("Property");
+                            constraint.F = XmlReader.Attribute("ReferencedProperty");
                             if (navigation.K == null) {
                                 navigation.K = new ODataList<EdmReferentialConstraint>();
                             }
@@ -583,16 +583,16 @@ namespace ceo190K {
                         }
                     } else if (qualifiedName.Equals("ComplexType")) {
                         EdmComplexType complexType = new EdmComplexType();
-                        complexType.k = B.Attribute("Name");
-                        complexType.b = B.Attribute("BaseType");
+                        complexType.k = XmlReader.Attribute("Name");
+                        complexType.b = XmlReader.Attribute("BaseType");
                         complexType.i = currentSchema.I;
                         currentComplexType = complexType;
                         currentSchema.i.Put(complexType.i + "." + complexType.k, currentComplexType);
                     } else if (qualifiedName.Equals("EnumType")) {
                         EdmEnumType enumType = new EdmEnumType();
-                        enumType.k = B.Attribute("Name");
-                        string isFlags = B.Attribute("IsFlags");
-                        string underlyingType = B.Attribute("UnderlyingType");
+                        enumType.k = XmlReader.Attribute("Name");
+                        string isFlags = XmlReader.Attribute("IsFlags");
+                        string underlyingType = XmlReader.Attribute("UnderlyingType");
                         if (!AL.IsNullOrEmpty(isFlags)) {
                             enumType.B = AL.ParseBool(isFlags, false);
                         }
@@ -604,10 +604,10 @@ namespace ceo190K {
                         currentSchema.i.Put(enumType.i + "." + enumType.k, currentComplexType);
                     } else if (qualifiedName.Equals("Property") && AL.EqualsIgnoreCase(currentPath, "/edmx/dataservices/schema/complextype/property")) {
                         EdmProperty column = new EdmProperty();
-                        column.u = B.Attribute("Name");
-                        column.e = B.Attribute("Type");
-                        column.T = AL.ParseBool(B.Attribute("Nullable"), true);
-                        column.w = B.Attribute("MaxLength");
+                        column.u = XmlReader.Attribute("Name");
+                        column.e = XmlReader.Attribute("Type");
+                        column.T = AL.ParseBool(XmlReader.Attribute("Nullable"), true);
+                        column.w = XmlReader.Attribute("MaxLength");
                         column.a = false;
                         ResolveComplexType(column, column.e);
                         currentComplexType.R.Add(column);
