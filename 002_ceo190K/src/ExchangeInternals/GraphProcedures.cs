@@ -84,10 +84,10 @@ namespace ceo190K {
 
 		public void Receive(OperationItem row) {
 			OperationItem output = Context.Output();
-			if (row.ne()) {
-				output.nv(true);
-				output.nk(row.nc());
-				output.nz(row.nt());
+			if (row.IsPositional()) {
+				output.SetPositional(true);
+				output.SetPlaces(row.Places());
+				output.SetRow(row.Row());
 			}
 			foreach (string name in row.Names()) {
 				output.ReplaceAttribute(name, row.GetAttribute(name));

@@ -28,15 +28,15 @@ namespace ceo190K {
 			return "";
 		}
 
-		/// <summary>Whether the item holds a positional row (column places nc, values nt), as the row readers publish.</summary>
-		public void nv(bool value) { positional = value; }
-		public bool ne() { return positional; }
-		public void nk(OrderedNameMap places) { index = places; }
-		public OrderedNameMap nc() { return index; }
-		public void nz(ObjectList values) { row = values; }
-		public ObjectList nt() { return row; }
+		/// <summary>Whether the item holds a positional row (column places Places, values Row), as the row readers publish.</summary>
+		public void SetPositional(bool value) { positional = value; }
+		public bool IsPositional() { return positional; }
+		public void SetPlaces(OrderedNameMap places) { index = places; }
+		public OrderedNameMap Places() { return index; }
+		public void SetRow(ObjectList values) { row = values; }
+		public ObjectList Row() { return row; }
 		/// <summary>Sets the value of a name at an index (0 is name#1).</summary>
-		public void ch(string name, string value, int at) {
+		public void SetIndexed(string name, string value, int at) {
 			ReplaceAttribute(name + "#" + (at + 1), value);
 		}
 
@@ -190,7 +190,7 @@ namespace ceo190K {
 		}
 		/// <summary>Sets an indexed value (0 is name#1) of the output item.</summary>
 		public void SetOutputAt(string name, string value, int index) {
-			current.ch(name, value, index);
+			current.SetIndexed(name, value, index);
 		}
 		public void Publish() {
 			OperationItem item = current;

@@ -71,7 +71,7 @@ namespace ceo190K {
 
 		/// <summary>Gives a row's aggregate values the aliases the select list gives them (COUNT(*) AS n).</summary>
 		public static void ApplyAggregateAliases(OperationItem row, SqlCollection<SqlColumn> columns) {
-			OrderedNameMap places = row.nc();
+			OrderedNameMap places = row.Places();
 			if (places == null || columns == null) return;
 			foreach (SqlColumn column in columns) {
 				if (!(column is SqlFormulaColumn)) continue;

@@ -136,16 +136,16 @@ namespace ceo190K {
 		/// </summary>
 		protected internal virtual void i(OperationItem row, bool remap, TypedHashtable<string, string> aliases, string rootName, string nextLink, int count, bool hasMore, int maxRows, TypedHashtable<string, string> extras, SimpleList<string> dateTimeColumns) {
 			OperationItem output = Context.Output();
-			if (row.ne()) {
-				output.nv(true);
-				output.nk((OrderedNameMap)row.nc());
-				output.nz((ObjectList)row.nt());
+			if (row.IsPositional()) {
+				output.SetPositional(true);
+				output.SetPlaces((OrderedNameMap)row.Places());
+				output.SetRow((ObjectList)row.Row());
 			} else {
 				foreach (string name in row.Names()) {
 					output.ReplaceAttribute(name, row.GetAttribute(name));
 				}
 			}
-			OrderedNameMap places = (OrderedNameMap)output.nc();
+			OrderedNameMap places = (OrderedNameMap)output.Places();
 			if (remap && places != null) {
 				foreach (object entry in aliases.Keys) {
 					string key = (string)entry;
@@ -176,7 +176,7 @@ namespace ceo190K {
 				if (!AL.IsNullOrEmpty(text) && places != null && places.ContainsKey(name)) {
 					DateTime date = DateTime.Parse(text, CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal | DateTimeStyles.AssumeUniversal);
 					TimeZoneInfo zone = TimeZoneInfo.FindSystemTimeZoneById(ServerTimeZone);
-					((ObjectList)output.nt())[Convert.ToInt32(places.Get(name))] = TimeZoneInfo.ConvertTimeFromUtc(date, zone).ToString("yyyy-MM-dd'T'HH:mm:ss", CultureInfo.InvariantCulture);
+					((ObjectList)output.Row())[Convert.ToInt32(places.Get(name))] = TimeZoneInfo.ConvertTimeFromUtc(date, zone).ToString("yyyy-MM-dd'T'HH:mm:ss", CultureInfo.InvariantCulture);
 				}
 			}
 			if (!(count >= maxRows && maxRows > 0)) {

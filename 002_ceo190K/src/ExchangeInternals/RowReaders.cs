@@ -226,9 +226,9 @@ namespace ceo190K {
 					values.Add(null);
 				}
 				OperationItem published = settings.Output();
-				published.nv(true);
-				published.nk(aik);
-				published.nz(values);
+				published.SetPositional(true);
+				published.SetPlaces(aik);
+				published.SetRow(values);
 				if (owner != null) {
 					owner.cy(settings);
 				} else {

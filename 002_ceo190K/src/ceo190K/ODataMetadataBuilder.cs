@@ -83,7 +83,7 @@ namespace ceo190K {
             } catch (Exception) {
             }
 
-            Context.Output().nv(true);
+            Context.Output().SetPositional(true);
 
             EdmModel metadata = reader.m();
 

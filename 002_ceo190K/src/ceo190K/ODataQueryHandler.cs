@@ -396,8 +396,8 @@ namespace ceo190K {
             foreach (ColumnInfo column in columns) {
                 if (isNavigation && column.GetIsKey()) {
                     if (!AL.IsNullOrEmpty(column.GetExtraInfo("other:internalcolumnname")) && !AL.IsNullOrEmpty(column.GetExtraInfo("other:parententityset"))) {
-                        parameters.ch("elementmap:path", column.GetExtraInfo("other:internalcolumnname"), index);
-                        parameters.ch("elementmap:name", column.GetColumnName(), index);
+                        parameters.SetIndexed("elementmap:path", column.GetExtraInfo("other:internalcolumnname"), index);
+                        parameters.SetIndexed("elementmap:name", column.GetColumnName(), index);
                         index++;
                     }
                 } else {
@@ -510,8 +510,8 @@ namespace ceo190K {
         private void ProcessResult(OperationItem result, bool isLast) {
             if (result == null)
                 return;
-            if (isFirstPage && parser != null && result.ne()) {
-                OrderedNameMap values = (OrderedNameMap)result.nc();
+            if (isFirstPage && parser != null && result.IsPositional()) {
+                OrderedNameMap values = (OrderedNameMap)result.Places();
                 if (values.ContainsKey("odata:count") && !values.ContainsKey("count"))
                     values.Put("count", values.Get("odata:count"));
                 QueryHelpers.ApplyAggregateAliases(result, parser.GetStatement().GetColumns());
@@ -524,12 +524,12 @@ namespace ceo190K {
             } else {
                 // A new next link is taken only when none is pending or a rabbithole is queued. A
                 // page link and a queued rabbithole are combined as "rabbithole=link|rest".
-                if ((AL.IsNullOrEmpty(nextPage) || !AL.IsNullOrEmpty(rabbitHole)) && result.ne()) {
-                    ObjectList rows = (ObjectList)result.nt();
+                if ((AL.IsNullOrEmpty(nextPage) || !AL.IsNullOrEmpty(rabbitHole)) && result.IsPositional()) {
+                    ObjectList rows = (ObjectList)result.Row();
                     if (ddw)
                         nextPage = ODataRequestBuilder.L(result, Input);
                     else {
-                        if (result.nc().ContainsKey("meta:nextpage")) {
+                        if (result.Places().ContainsKey("meta:nextpage")) {
                             String link = result.GetAttribute("meta:nextpage");
                             if (!AL.IsNullOrEmpty(rabbitHole) && !AL.IsNullOrEmpty(link))
                                 nextPage = "rabbithole=" + (link.StartsWith("rabbithole=") ? StringHelpers.Substring(link, 11) : link) + "|" + StringHelpers.Substring(rabbitHole, 11);

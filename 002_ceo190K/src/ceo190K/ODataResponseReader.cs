@@ -720,8 +720,8 @@ namespace ceo190K {
             }
             index = 0;
             if (headers != null) {
-                OrderedNameMap columns = (OrderedNameMap)settings.Output().nc();
-                ObjectList values = (ObjectList)settings.Output().nt();
+                OrderedNameMap columns = (OrderedNameMap)settings.Output().Places();
+                ObjectList values = (ObjectList)settings.Output().Row();
                 // The fullurl column is added once. Its value list is padded with nulls up to the
                 // new column's position so the url lines up with it. For example, with 3 columns
                 // before it, fullurl gets index 3 and the list is padded to 3 entries first.
@@ -738,8 +738,8 @@ namespace ceo190K {
                     // header.
                     index++;
                     string name = (string)iterator.Key();
-                    settings.Output().ch("odata:header_name", name, index);
-                    settings.Output().ch("odata:header_value", (string)headers.Get(name), index);
+                    settings.Output().SetIndexed("odata:header_name", name, index);
+                    settings.Output().SetIndexed("odata:header_value", (string)headers.Get(name), index);
                 }
             }
             if (cookies != null) {
@@ -751,8 +751,8 @@ namespace ceo190K {
                     builder.Append((builder.Length() > 0 ? "; " : "")).Append(name).Append("=").Append(cookies.Get(name));
                 }
                 index++;
-                settings.Output().ch("odata:header_name", "cookies", index);
-                settings.Output().ch("odata:header_value", builder.ToString(), index);
+                settings.Output().SetIndexed("odata:header_name", "cookies", index);
+                settings.Output().SetIndexed("odata:header_value", builder.ToString(), index);
             }
             settings.Publish();
         }

@@ -127,7 +127,7 @@ namespace ceo190K {
                                 offset = 3;
                             }
                         } 
-                        Context.Output().nv(true);
+                        Context.Output().SetPositional(true);
                         Context.Output().SetAttribute("count", AL.Utf8Text(body,offset,body.Length - offset));
                         Context.Publish();
                     }
