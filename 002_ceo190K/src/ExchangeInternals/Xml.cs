@@ -7,12 +7,12 @@ using System.Xml;
 
 namespace ceo190K {
 	/// <summary>
-	/// Turns an XML response into items. P names the repeated element (an absolute path of local
+	/// Turns an XML response into items. SetMappings names the repeated element (an absolute path of local
 	/// names, namespaces ignored) and the mappings of absolute paths ("/A/B/C", "/A/B@attr") to
 	/// attribute names; with no mappings and flatten set, every element below the row becomes an
-	/// attribute named "prefix:child_grandchild" in lower case (attributes as "...@name"). S adds mappings whose
-	/// value is the element's XML, E mappings whose value is base64 MIME text. m parses, Y returns
-	/// the items, I publishes them to the context. Mapped fields that the response lacks are left
+	/// attribute named "prefix:child_grandchild" in lower case (attributes as "...@name"). SetXmlMappings adds mappings whose
+	/// value is the element's XML, SetMimeMappings mappings whose value is base64 MIME text. Parse parses, Items returns
+	/// the items, Publish publishes them to the context. Mapped fields that the response lacks are left
 	/// out of the item.
 	/// </summary>
 	internal class XmlItemReader {
@@ -34,30 +34,30 @@ namespace ceo190K {
 		}
 
 		/// <summary>Sets the prefix put before attribute names that hold none.</summary>
-		public void o(string value) { prefix = value ?? ""; }
+		public void SetPrefix(string value) { prefix = value ?? ""; }
 		/// <summary>The content type of the response.</summary>
-		public void V(string value) { contentType = value ?? ""; }
+		public void SetContentType(string value) { contentType = value ?? ""; }
 		/// <summary>When set, element text is read without its surrounding white space.</summary>
-		public void A(bool value) { trim = value; }
+		public void SetTrim(bool value) { trim = value; }
 		/// <summary>When set, a repeated element gives name#1..name#n besides its first value.</summary>
-		public void I(bool value) { allOccurrences = value; }
-		public void S(OrderedNameMap value) { aggregateMappings = value ?? new OrderedNameMap(); }
-		public void E(OrderedNameMap value) { mimeMappings = value ?? new OrderedNameMap(); }
-		/// <summary>Makes the elements at this path the rows, below the element given to P.</summary>
-		public void f(string path) { repeatPath = path; }
+		public void SetAllOccurrences(bool value) { allOccurrences = value; }
+		public void SetXmlMappings(OrderedNameMap value) { aggregateMappings = value ?? new OrderedNameMap(); }
+		public void SetMimeMappings(OrderedNameMap value) { mimeMappings = value ?? new OrderedNameMap(); }
+		/// <summary>Makes the elements at this path the rows, below the element given to SetMappings.</summary>
+		public void SetRepeatPath(string path) { repeatPath = path; }
 
-		public void P(OrderedNameMap fieldMappings, string path, bool flattenAll) {
+		public void SetMappings(OrderedNameMap fieldMappings, string path, bool flattenAll) {
 			mappings = fieldMappings;
 			rowPath = path ?? "";
 			flatten = flattenAll;
 		}
 
-		public SimpleList<OperationItem> Y() {
+		public SimpleList<OperationItem> Items() {
 			return rows;
 		}
 
 		/// <summary>Parses a response into items, one for each row element.</summary>
-		public void m(string xml) {
+		public void Parse(string xml) {
 			rows = new SimpleList<OperationItem>();
 			XmlDocument document = new XmlDocument();
 			document.LoadXml(xml);
@@ -77,7 +77,7 @@ namespace ceo190K {
 		}
 
 		/// <summary>Publishes each item to the context.</summary>
-		public void I() {
+		public void Publish() {
 			foreach (OperationItem row in rows) {
 				foreach (string name in row.Names()) {
 					context.SetOutput(name, row.GetAttribute(name));
@@ -220,7 +220,7 @@ namespace ceo190K {
 
 		/// <summary>
 		/// The nodes a mapping path names for one row: paths below the row (or below the ancestor of
-		/// the row that P named) are read from there, other paths from the document root.
+		/// the row that SetMappings named) are read from there, other paths from the document root.
 		/// </summary>
 		private List<XmlNode> Resolve(XmlDocument document, XmlElement row, string path) {
 			string attribute = null;

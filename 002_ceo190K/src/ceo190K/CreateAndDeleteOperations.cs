@@ -62,7 +62,7 @@ namespace ceo190K {
 					// contains "xml".
 					flag = !contentType.ToLower().Contains( "xml" );
 					if ( !flag ) {
-						output.V( contentType );
+						output.SetContentType( contentType );
 					} else {
 						string code = "500";
 						string message = "Invalid XML markup. Expected xml, but instead found [{0}].";
@@ -80,10 +80,10 @@ namespace ceo190K {
 						mappings.Put( "/Envelope/Body/CreateFolderResponse/ResponseMessages/CreateFolderResponseMessage/MessageText", "MessageText" );
 						// The output prefix is cleared before the error fields are read, so the
 						// ResponseCode and MessageText lookups use the bare names.
-						output.o( "" );
-						output.P( mappings, "/Envelope/Body/CreateFolderResponse/ResponseMessages/CreateFolderResponseMessage", false );
-						output.m( response );
-						records = output.Y();
+						output.SetPrefix( "" );
+						output.SetMappings( mappings, "/Envelope/Body/CreateFolderResponse/ResponseMessages/CreateFolderResponseMessage", false );
+						output.Parse( response );
+						records = output.Items();
 						throw new OperationException( "ExchangeError [" + records.Get( 0 ).GetAttribute( "ResponseCode" ) + "]", records.Get( 0 ).GetAttribute( "MessageText" ) );
 					}
 					string pathTemplate = "/Envelope/Body/CreateFolderResponse/ResponseMessages/CreateFolderResponseMessage/Folders/{0}/FolderId";
@@ -93,9 +93,9 @@ namespace ceo190K {
 					folderIdPath = AL.Format( pathTemplate, values );
 					mappings.Put( folderIdPath + "@Id", "FolderId" );
 					mappings.Put( folderIdPath + "@ChangeKey", "ChangeKey" );
-					output.P( mappings, folderIdPath, false );
-					output.m( response );
-					output.I();
+					output.SetMappings( mappings, folderIdPath, false );
+					output.Parse( response );
+					output.Publish();
 				} catch ( System.Exception error ) {
 					// This path is taken when anything in the try block fails, including the
 					// errors thrown above. If the response text contains a SOAP fault, the fault
@@ -105,10 +105,10 @@ namespace ceo190K {
 					if ( !flag ) {
 						mappings.Put( "/Envelope/Body/Fault/faultcode", "ResponseCode" );
 						mappings.Put( "/Envelope/Body/Fault/faultstring", "MessageText" );
-						output.o( "" );
-						output.P( mappings, "/Envelope/Body/Fault", false );
-						output.m( response );
-						records = output.Y();
+						output.SetPrefix( "" );
+						output.SetMappings( mappings, "/Envelope/Body/Fault", false );
+						output.Parse( response );
+						records = output.Items();
 						error = new OperationException( "ExchangeError [" + records.Get( 0 ).GetAttribute( "ResponseCode" ) + "]", records.Get( 0 ).GetAttribute( "MessageText" ) );
 					}
 					throw new WrappedOperationException( error );
@@ -280,7 +280,7 @@ namespace ceo190K {
 					contentType = request.ResponseContentType();
 					flag = !contentType.ToLower().Contains( "xml" );
 					if ( !flag ) {
-						output.V( contentType );
+						output.SetContentType( contentType );
 					} else {
 						string code = "500";
 						string message = "Invalid XML markup. Expected xml, but instead found [{0}].";
@@ -293,10 +293,10 @@ namespace ceo190K {
 					if ( !flag ) {
 						mappings.Put( "/Envelope/Body/CreateItemResponse/ResponseMessages/CreateItemResponseMessage/ResponseCode", "ResponseCode" );
 						mappings.Put( "/Envelope/Body/CreateItemResponse/ResponseMessages/CreateItemResponseMessage/MessageText", "MessageText" );
-						output.o( "" );
-						output.P( mappings, "/Envelope/Body/CreateItemResponse/ResponseMessages/CreateItemResponseMessage", false );
-						output.m( response );
-						records = output.Y();
+						output.SetPrefix( "" );
+						output.SetMappings( mappings, "/Envelope/Body/CreateItemResponse/ResponseMessages/CreateItemResponseMessage", false );
+						output.Parse( response );
+						records = output.Items();
 						throw new OperationException( "ExchangeError [" + records.Get( 0 ).GetAttribute( "ResponseCode" ) + "]", records.Get( 0 ).GetAttribute( "MessageText" ) );
 					}
 					string pathTemplate = "/Envelope/Body/CreateItemResponse/ResponseMessages/CreateItemResponseMessage/Items/{0}/ItemId";
@@ -308,18 +308,18 @@ namespace ceo190K {
 					itemIdPath = AL.Format( pathTemplate, pathValues );
 					mappings.Put( itemIdPath + "@Id", "ItemId" );
 					mappings.Put( itemIdPath + "@ChangeKey", "ChangeKey" );
-					output.P( mappings, itemIdPath, false );
-					output.m( response );
-					output.I();
+					output.SetMappings( mappings, itemIdPath, false );
+					output.Parse( response );
+					output.Publish();
 				} catch ( System.Exception error ) {
 					flag = AL.IsNullOrEmpty( response ) || !( response.IndexOf( "<s:Fault>" ) > -1 );
 					if ( !flag ) {
 						mappings.Put( "/Envelope/Body/Fault/faultcode", "ResponseCode" );
 						mappings.Put( "/Envelope/Body/Fault/faultstring", "MessageText" );
-						output.o( "" );
-						output.P( mappings, "/Envelope/Body/Fault", false );
-						output.m( response );
-						records = output.Y();
+						output.SetPrefix( "" );
+						output.SetMappings( mappings, "/Envelope/Body/Fault", false );
+						output.Parse( response );
+						records = output.Items();
 						error = new OperationException( "ExchangeError [" + records.Get( 0 ).GetAttribute( "ResponseCode" ) + "]", records.Get( 0 ).GetAttribute( "MessageText" ) );
 					}
 					throw new WrappedOperationException( error );
@@ -474,7 +474,7 @@ namespace ceo190K {
 		public void Run( OperationContext input ) {
 			Context = input;
 			XmlItemReader output = new XmlItemReader( input );
-			output.o( "ews" );
+			output.SetPrefix( "ews" );
 			OrderedNameMap mappings = new OrderedNameMap();
 			this.CreateRequest();
 			string deleteType, folderName, folderId, serverVersion, contentType;
@@ -519,7 +519,7 @@ namespace ceo190K {
 					contentType = request.ResponseContentType();
 					flag = !contentType.ToLower().Contains( "xml" );
 					if ( !flag ) {
-						output.V( contentType );
+						output.SetContentType( contentType );
 					} else {
 						string code = "500";
 						string message = "Invalid XML markup. Expected xml, but instead found [{0}].";
@@ -532,28 +532,28 @@ namespace ceo190K {
 					if ( !flag ) {
 						mappings.Put( "/Envelope/Body/DeleteFolderResponse/ResponseMessages/DeleteFolderResponseMessage/ResponseCode", "ResponseCode" );
 						mappings.Put( "/Envelope/Body/DeleteFolderResponse/ResponseMessages/DeleteFolderResponseMessage/MessageText", "MessageText" );
-						output.o( "" );
-						output.P( mappings, "/Envelope/Body/DeleteFolderResponse/ResponseMessages/DeleteFolderResponseMessage", false );
-						output.m( response );
-						records = output.Y();
+						output.SetPrefix( "" );
+						output.SetMappings( mappings, "/Envelope/Body/DeleteFolderResponse/ResponseMessages/DeleteFolderResponseMessage", false );
+						output.Parse( response );
+						records = output.Items();
 						throw new OperationException( "ExchangeError [" + records.Get( 0 ).GetAttribute( "ResponseCode" ) + "]", records.Get( 0 ).GetAttribute( "MessageText" ) );
 					}
 					// On success, the response class and response code attributes are returned as
 					// the result row.
 					mappings.Put( "/Envelope/Body/DeleteFolderResponse/ResponseMessages/DeleteFolderResponseMessage@ResponseClass", "ResponseClass" );
 					mappings.Put( "/Envelope/Body/DeleteFolderResponse/ResponseMessages/DeleteFolderResponseMessage@ResponseCode", "ResponseCode" );
-					output.P( mappings, "/Envelope/Body/DeleteFolderResponse/ResponseMessages/DeleteFolderResponseMessage", false );
-					output.m( response );
-					output.I();
+					output.SetMappings( mappings, "/Envelope/Body/DeleteFolderResponse/ResponseMessages/DeleteFolderResponseMessage", false );
+					output.Parse( response );
+					output.Publish();
 				} catch ( System.Exception error ) {
 					flag = AL.IsNullOrEmpty( response ) || !( response.IndexOf( "<s:Fault>" ) > -1 );
 					if ( !flag ) {
 						mappings.Put( "/Envelope/Body/Fault/faultcode", "ResponseCode" );
 						mappings.Put( "/Envelope/Body/Fault/faultstring", "MessageText" );
-						output.o( "" );
-						output.P( mappings, "/Envelope/Body/Fault", false );
-						output.m( response );
-						records = output.Y();
+						output.SetPrefix( "" );
+						output.SetMappings( mappings, "/Envelope/Body/Fault", false );
+						output.Parse( response );
+						records = output.Items();
 						error = new OperationException( "ExchangeError [" + records.Get( 0 ).GetAttribute( "ResponseCode" ) + "]", records.Get( 0 ).GetAttribute( "MessageText" ) );
 					}
 					throw new WrappedOperationException( error );

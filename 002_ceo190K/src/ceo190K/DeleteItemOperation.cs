@@ -3,7 +3,7 @@ namespace ceo190K {
         public void Run(OperationContext context) {
             Context = context;
             XmlItemReader parser = new XmlItemReader(context);
-            parser.o("ews");
+            parser.SetPrefix("ews");
             OrderedNameMap mappings = new OrderedNameMap();
             this.CreateRequest();
             if (AL.IsMacOS()) {
@@ -43,7 +43,7 @@ namespace ceo190K {
                     // A non-XML content type usually means an error page or a login page rather
                     // than a service reply; it is turned into a "500" error before any parsing.
                     if (contentType.ToLower().Contains("xml")) {
-                        parser.V(contentType);
+                        parser.SetContentType(contentType);
                     } else {
                         throw OperationErrors.Create("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[] { contentType });
                     }
@@ -55,19 +55,19 @@ namespace ceo190K {
                         mappings.Put("/Envelope/Body/DeleteItemResponse/ResponseMessages/DeleteItemResponseMessage/MessageText", "MessageText");
                         // The prefix is cleared so the error columns come out as bare ResponseCode
                         // and MessageText rather than with the "ews" prefix set above.
-                        parser.o("");
-                        parser.P(mappings, "/Envelope/Body/DeleteItemResponse/ResponseMessages/DeleteItemResponseMessage", false);
-                        parser.m(response);
-                        SimpleList<OperationItem> errors = parser.Y();
+                        parser.SetPrefix("");
+                        parser.SetMappings(mappings, "/Envelope/Body/DeleteItemResponse/ResponseMessages/DeleteItemResponseMessage", false);
+                        parser.Parse(response);
+                        SimpleList<OperationItem> errors = parser.Items();
                         throw new OperationException("ExchangeError [" + errors.Get(0).GetAttribute("ResponseCode") + "]", errors.Get(0).GetAttribute("MessageText"));
                     }
                     // On success the result is taken from the attributes of the response message,
                     // which produces a single row.
                     mappings.Put("/Envelope/Body/DeleteItemResponse/ResponseMessages/DeleteItemResponseMessage@ResponseClass", "ResponseClass");
                     mappings.Put("/Envelope/Body/DeleteItemResponse/ResponseMessages/DeleteItemResponseMessage@ResponseCode", "ResponseCode");
-                    parser.P(mappings, "/Envelope/Body/DeleteItemResponse/ResponseMessages/DeleteItemResponseMessage", false);
-                    parser.m(response);
-                    parser.I();
+                    parser.SetMappings(mappings, "/Envelope/Body/DeleteItemResponse/ResponseMessages/DeleteItemResponseMessage", false);
+                    parser.Parse(response);
+                    parser.Publish();
                 } catch (System.Exception ex) {
                     // Any failure, including the OperationException thrown just above, lands here. When the body
                     // holds a SOAP fault, the fault code and string replace the original
@@ -75,10 +75,10 @@ namespace ceo190K {
                     if (!AL.IsNullOrEmpty(response) && response.IndexOf("<s:Fault>") > -1) {
                         mappings.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
                         mappings.Put("/Envelope/Body/Fault/faultstring", "MessageText");
-                        parser.o("");
-                        parser.P(mappings, "/Envelope/Body/Fault", false);
-                        parser.m(response);
-                        SimpleList<OperationItem> faults = parser.Y();
+                        parser.SetPrefix("");
+                        parser.SetMappings(mappings, "/Envelope/Body/Fault", false);
+                        parser.Parse(response);
+                        SimpleList<OperationItem> faults = parser.Items();
                         ex = new OperationException("ExchangeError [" + faults.Get(0).GetAttribute("ResponseCode") + "]", faults.Get(0).GetAttribute("MessageText"));
                     }
                     throw new WrappedOperationException(ex);

@@ -273,13 +273,13 @@ namespace ceo190K
                 {
                     seData.Put("", "rec_type");
                     seData.Put("", "rec_dur");
-                    recurRule.P(seData, "", false);
+                    recurRule.SetMappings(seData, "", false);
                 }
                 else if (type.Equals("Tasks"))
                 {
                     seData.Put("", "rec_type");
                     seData.Put("", "rec_dur");
-                    recurRule.P(seData, "", false);
+                    recurRule.SetMappings(seData, "", false);
                 }
             }
         }

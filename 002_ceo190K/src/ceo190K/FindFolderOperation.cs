@@ -3,7 +3,7 @@ namespace ceo190K {
         public void Run(OperationContext context) {
             Context = context;
             XmlItemReader parser = new XmlItemReader(context);
-            parser.o("ews");
+            parser.SetPrefix("ews");
             OrderedNameMap mappings = new OrderedNameMap();
             this.CreateRequest();
             if (AL.IsMacOS()) {
@@ -58,7 +58,7 @@ namespace ceo190K {
                     response = new HttpRequestRunner().m(request);
                     string contentType = request.ResponseContentType();
                     if (contentType.ToLower().Contains("xml")) {
-                        parser.V(contentType);
+                        parser.SetContentType(contentType);
                     } else {
                         throw OperationErrors.Create("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[] { contentType });
                     }
@@ -67,10 +67,10 @@ namespace ceo190K {
                     if (response.IndexOf("NoError") < 0) {
                         mappings.Put(ResponseMessagePath + "/ResponseCode", "ResponseCode");
                         mappings.Put(ResponseMessagePath + "/MessageText", "MessageText");
-                        parser.o("");
-                        parser.P(mappings, ResponseMessagePath, false);
-                        parser.m(response);
-                        SimpleList<OperationItem> errors = parser.Y();
+                        parser.SetPrefix("");
+                        parser.SetMappings(mappings, ResponseMessagePath, false);
+                        parser.Parse(response);
+                        SimpleList<OperationItem> errors = parser.Items();
                         throw new OperationException("ExchangeError [" + errors.Get(0).GetAttribute("ResponseCode") + "]", errors.Get(0).GetAttribute("MessageText"));
                     }
                     // The paging attributes on RootFolder are emitted as their own row before the
@@ -78,9 +78,9 @@ namespace ceo190K {
                     mappings.Put(RootFolderPath + "@TotalItemsInView", "TotalItemsInView");
                     mappings.Put(RootFolderPath + "@IncludesLastItemInRange", "IncludesLastItemInRange");
                     mappings.Put(RootFolderPath + "@IndexedPagingOffset", "IndexedPagingOffset");
-                    parser.P(mappings, RootFolderPath, false);
-                    parser.m(response);
-                    parser.I();
+                    parser.SetMappings(mappings, RootFolderPath, false);
+                    parser.Parse(response);
+                    parser.Publish();
                     // Each folder type in b is parsed in its own pass with a new parser and new
                     // mappings, because each type has its own element name in the response.
                     int fieldCount = Context.CountInput("fieldname");
@@ -105,10 +105,10 @@ namespace ceo190K {
                                 mappings.Put(RootFolderPath + fieldXPath, "ews:" + fieldName);
                             }
                         }
-                        parser.S(aggregateMappings);
-                        parser.P(mappings, folderPath, false);
-                        parser.m(response);
-                        parser.I();
+                        parser.SetXmlMappings(aggregateMappings);
+                        parser.SetMappings(mappings, folderPath, false);
+                        parser.Parse(response);
+                        parser.Publish();
                     }
                 } catch (System.Exception ex) {
                     // Replacing mappings here may add to ones left over from a folder pass; only
@@ -116,10 +116,10 @@ namespace ceo190K {
                     if (!AL.IsNullOrEmpty(response) && response.IndexOf("<s:Fault>") > -1) {
                         mappings.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
                         mappings.Put("/Envelope/Body/Fault/faultstring", "MessageText");
-                        parser.o("");
-                        parser.P(mappings, "/Envelope/Body/Fault", false);
-                        parser.m(response);
-                        SimpleList<OperationItem> faults = parser.Y();
+                        parser.SetPrefix("");
+                        parser.SetMappings(mappings, "/Envelope/Body/Fault", false);
+                        parser.Parse(response);
+                        SimpleList<OperationItem> faults = parser.Items();
                         ex = new OperationException("ExchangeError [" + faults.Get(0).GetAttribute("ResponseCode") + "]", faults.Get(0).GetAttribute("MessageText"));
                     }
                     throw new WrappedOperationException(ex);

@@ -108,7 +108,7 @@ namespace ceo190K  {
 				
 				// Sanity check the response to make sure it is xml
 				if (contentType.ToLower().Contains("xml")) {
-					parser.V(contentType);
+					parser.SetContentType(contentType);
 				}
 				else {
 					throw OperationErrors.Create("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[] {contentType});
@@ -119,10 +119,10 @@ namespace ceo190K  {
 					String responsePath = "/Envelope/Body/FindItemResponse/ResponseMessages/FindItemResponseMessage";
 					mappings.Put(responsePath + "/ResponseCode", "ResponseCode");
 					mappings.Put(responsePath + "/MessageText", "MessageText");
-					parser.o("");
-					parser.P(mappings, responsePath, false);
-					parser.m(response);
-					SimpleList<OperationItem> rows = parser.Y();
+					parser.SetPrefix("");
+					parser.SetMappings(mappings, responsePath, false);
+					parser.Parse(response);
+					SimpleList<OperationItem> rows = parser.Items();
 					throw new OperationException("ExchangeError [" + rows.Get(0).GetAttribute("ResponseCode") + "]", rows.Get(0).GetAttribute("MessageText"));
 				}
 				// The first pass returns only the RootFolder paging attributes, so callers can
@@ -130,20 +130,20 @@ namespace ceo190K  {
 				mappings.Put("/Envelope/Body/FindItemResponse/ResponseMessages/FindItemResponseMessage/RootFolder@TotalItemsInView", "TotalItemsInView");
 				mappings.Put("/Envelope/Body/FindItemResponse/ResponseMessages/FindItemResponseMessage/RootFolder@IncludesLastItemInRange", "IncludesLastItemInRange");
 				mappings.Put("/Envelope/Body/FindItemResponse/ResponseMessages/FindItemResponseMessage/RootFolder@IndexedPagingOffset", "IndexedPagingOffset");
-				parser.P(mappings, "/Envelope/Body/FindItemResponse/ResponseMessages/FindItemResponseMessage/RootFolder", false);
-				parser.m(response);
-				parser.I();
+				parser.SetMappings(mappings, "/Envelope/Body/FindItemResponse/ResponseMessages/FindItemResponseMessage/RootFolder", false);
+				parser.Parse(response);
+				parser.Publish();
 
 				// A new parser is needed because the first one still holds the RootFolder
 				// mappings; this one maps the whole item subtree with no fixed columns.
 				parser = new XmlItemReader(Context);
-				parser.I(true);
+				parser.SetAllOccurrences(true);
 				// Slashes in the folder-derived path are replaced because the result is used as a
 				// name and not as a path.
-				parser.o(this.A(folderName).Replace("/", "_"));
-				parser.P(null, "/Envelope/Body/FindItemResponse/ResponseMessages/FindItemResponseMessage/RootFolder" + this.A(folderName), true);
-				parser.m(response);
-				parser.I();
+				parser.SetPrefix(this.A(folderName).Replace("/", "_"));
+				parser.SetMappings(null, "/Envelope/Body/FindItemResponse/ResponseMessages/FindItemResponseMessage/RootFolder" + this.A(folderName), true);
+				parser.Parse(response);
+				parser.Publish();
 			}
 			catch (System.Exception ex) {
 				// SOAP faults come with a non-NoError body, so they are checked first to replace
@@ -151,10 +151,10 @@ namespace ceo190K  {
 				if (!AL.IsNullOrEmpty(response) && (response.IndexOf("<s:Fault>") > -1)) {
 					mappings.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
 					mappings.Put("/Envelope/Body/Fault/faultstring", "MessageText");
-					parser.o("");
-					parser.P(mappings, "/Envelope/Body/Fault", false);
-					parser.m(response);
-					SimpleList<OperationItem> rows = parser.Y();
+					parser.SetPrefix("");
+					parser.SetMappings(mappings, "/Envelope/Body/Fault", false);
+					parser.Parse(response);
+					SimpleList<OperationItem> rows = parser.Items();
 					ex = new OperationException("ExchangeError [" + rows.Get(0).GetAttribute("ResponseCode") + "]", rows.Get(0).GetAttribute("MessageText"));
 				}
 				throw new WrappedOperationException(ex);

@@ -10,8 +10,8 @@ namespace ceo190K  {
 		public void Run(OperationContext input) {
 			Context = input;
 			XmlItemReader parser = new XmlItemReader(input);
-			parser.o("ews");
-			parser.A(true);
+			parser.SetPrefix("ews");
+			parser.SetTrim(true);
 			OrderedNameMap mappings = new OrderedNameMap();
 			this.CreateRequest();
 
@@ -64,7 +64,7 @@ namespace ceo190K  {
 
 				// Sanity check the response to make sure it is xml
 				if (contentType.ToLower().Contains("xml")) {
-					parser.V(contentType);
+					parser.SetContentType(contentType);
 				}
 				else {
 					throw OperationErrors.Create("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[] {contentType});
@@ -75,10 +75,10 @@ namespace ceo190K  {
 					String responsePath = "/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage";
 					mappings.Put(responsePath + "/ResponseCode", "ResponseCode");
 					mappings.Put(responsePath + "/MessageText", "MessageText");
-					parser.o("");
-					parser.P(mappings, responsePath, false);
-					parser.m(response);
-					SimpleList<OperationItem> rows = parser.Y();
+					parser.SetPrefix("");
+					parser.SetMappings(mappings, responsePath, false);
+					parser.Parse(response);
+					SimpleList<OperationItem> rows = parser.Items();
 					throw new OperationException("ExchangeError [" + rows.Get(0).GetAttribute("ResponseCode") + "]", rows.Get(0).GetAttribute("MessageText"));
 				}
 				mappings.Put("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage@ResponseClass", "ResponseClass");
@@ -94,9 +94,9 @@ namespace ceo190K  {
 				mappings.Put("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/IsInline", "IsInline");
 				mappings.Put("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/IsContactPhoto", "IsContactPhoto");
 				mappings.Put("/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment/Content", "Content");
-				parser.P(mappings, "/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment", false);
-				parser.m(response);
-				parser.I();
+				parser.SetMappings(mappings, "/Envelope/Body/GetAttachmentResponse/ResponseMessages/GetAttachmentResponseMessage/Attachments/FileAttachment", false);
+				parser.Parse(response);
+				parser.Publish();
 
 				
 				// Save attachments to file if requested
@@ -106,10 +106,10 @@ namespace ceo190K  {
 					if (!folder.EndsWith("\\")) {
 						folder += '\\';
 					}
-					for (int index = 0; index < parser.Y().Size(); index++) {
+					for (int index = 0; index < parser.Items().Size(); index++) {
 						// Only the leaf of the attachment name is kept, so a name that holds a
 						// path cannot write outside the chosen folder.
-						string fileName = GetLeafName(parser.Y().Get(index).GetAttribute("ews:name"));
+						string fileName = GetLeafName(parser.Items().Get(index).GetAttribute("ews:name"));
 						
 						// Don't overwrite attachments when Overwrite false and file already exists
 						if (!overwrite && AL.FileExists(folder + fileName)) {
@@ -128,7 +128,7 @@ namespace ceo190K  {
 							fileName = candidate;
 						}
 						// The content is decoded before it is written.
-						AL.WriteFile(input, AL.FromBase64(parser.Y().Get(index).GetAttribute("ews:content")), folder + fileName);
+						AL.WriteFile(input, AL.FromBase64(parser.Items().Get(index).GetAttribute("ews:content")), folder + fileName);
 					}
 				}
 			}
@@ -136,10 +136,10 @@ namespace ceo190K  {
 				if (!AL.IsNullOrEmpty(response) && (response.IndexOf("<s:Fault>") > -1)) {
 					mappings.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
 					mappings.Put("/Envelope/Body/Fault/faultstring", "MessageText");
-					parser.o("");
-					parser.P(mappings, "/Envelope/Body/Fault", false);
-					parser.m(response);
-					SimpleList<OperationItem> rows = parser.Y();
+					parser.SetPrefix("");
+					parser.SetMappings(mappings, "/Envelope/Body/Fault", false);
+					parser.Parse(response);
+					SimpleList<OperationItem> rows = parser.Items();
 					ex = new OperationException("ExchangeError [" + rows.Get(0).GetAttribute("ResponseCode") + "]", rows.Get(0).GetAttribute("MessageText"));
 				}
 				throw new WrappedOperationException(ex);

@@ -12,8 +12,8 @@ namespace ceo190K  {
 		public void Run(OperationContext input) {
 			Context = input;
 			XmlItemReader parser = new XmlItemReader(input);
-			parser.o("ews");
-			parser.A(true);
+			parser.SetPrefix("ews");
+			parser.SetTrim(true);
 			OrderedNameMap mappings = new OrderedNameMap();
 			this.CreateRequest();
 
@@ -50,7 +50,7 @@ namespace ceo190K  {
 
 				// Sanity check the response to make sure it is xml
 				if (contentType.ToLower().Contains("xml")) {
-					parser.V(contentType);
+					parser.SetContentType(contentType);
 				}
 				else {
 					throw OperationErrors.Create("500", "Invalid XML markup. Expected xml, but instead found [{0}].", new object[] {contentType});
@@ -60,10 +60,10 @@ namespace ceo190K  {
 				if (response.IndexOf("NoError") < 0) {
 					mappings.Put(ResponsePath + "/ResponseCode", "ResponseCode");
 					mappings.Put(ResponsePath + "/MessageText", "MessageText");
-					parser.o("");
-					parser.P(mappings, ResponsePath, false);
-					parser.m(response);
-					SimpleList<OperationItem> rows = parser.Y();
+					parser.SetPrefix("");
+					parser.SetMappings(mappings, ResponsePath, false);
+					parser.Parse(response);
+					SimpleList<OperationItem> rows = parser.Items();
 					throw new OperationException("ExchangeError [" + rows.Get(0).GetAttribute("ResponseCode") + "]", rows.Get(0).GetAttribute("MessageText"));
 				}
 				
@@ -92,20 +92,20 @@ namespace ceo190K  {
 							mappings.Put(ResponsePath + xpath, "ews:" + fieldName);
 						}
 					}
-					parser.S(aggregateMappings);
-					parser.P(mappings, ResponsePath, false);
-					parser.m(response);
-					parser.I();
+					parser.SetXmlMappings(aggregateMappings);
+					parser.SetMappings(mappings, ResponsePath, false);
+					parser.Parse(response);
+					parser.Publish();
 				}
 			}
 			catch (System.Exception ex) {
 				if (!AL.IsNullOrEmpty(response) && (response.IndexOf("<s:Fault>") > -1)) {
 					mappings.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
 					mappings.Put("/Envelope/Body/Fault/faultstring", "MessageText");
-					parser.o("");
-					parser.P(mappings, "/Envelope/Body/Fault", false);
-					parser.m(response);
-					SimpleList<OperationItem> rows = parser.Y();
+					parser.SetPrefix("");
+					parser.SetMappings(mappings, "/Envelope/Body/Fault", false);
+					parser.Parse(response);
+					SimpleList<OperationItem> rows = parser.Items();
 					ex = new OperationException("ExchangeError [" + rows.Get(0).GetAttribute("ResponseCode") + "]", rows.Get(0).GetAttribute("MessageText"));
 				}
 				throw new WrappedOperationException(ex);

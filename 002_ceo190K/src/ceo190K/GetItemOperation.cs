@@ -157,7 +157,7 @@ namespace ceo190K
             string requestString = var_IN.ResponseContentType();
             if (requestString.ToLower().Contains("xml"))
             {
-               writer.V(requestString);
+               writer.SetContentType(requestString);
             }
             else
             {
@@ -185,10 +185,10 @@ namespace ceo190K
             {
                fieldXPathsByXPath.Put("/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage/ResponseCode", "ResponseCode");
                fieldXPathsByXPath.Put("/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage/MessageText", "MessageText");
-               writer.o("");
-               writer.P(fieldXPathsByXPath, "/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage", false);
-               writer.m(fullResponse);
-               SimpleList<OperationItem> responseCodeErrorCnodes = writer.Y() as SimpleList<OperationItem>;
+               writer.SetPrefix("");
+               writer.SetMappings(fieldXPathsByXPath, "/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage", false);
+               writer.Parse(fullResponse);
+               SimpleList<OperationItem> responseCodeErrorCnodes = writer.Items() as SimpleList<OperationItem>;
                throw new OperationException("ExchangeError [" + responseCodeErrorCnodes.Get(0).GetAttribute("ResponseCode") + "]", responseCodeErrorCnodes.Get(0).GetAttribute("MessageText"));
 
             }
@@ -289,25 +289,25 @@ namespace ceo190K
 
             // The MIME and aggregate maps must be handed to the writer before P and m parse the
             // response; otherwise those fields are not extracted.
-            writer.E(fieldXPathsByMimeContent);
-            writer.A(true);
-            writer.S(fieldXPathsByAggregateName);
-            writer.I(true);
+            writer.SetMimeMappings(fieldXPathsByMimeContent);
+            writer.SetTrim(true);
+            writer.SetXmlMappings(fieldXPathsByAggregateName);
+            writer.SetAllOccurrences(true);
 
 
             if ( !AL.IsNullOrEmpty(Context.GetInput("subrepeatelement")))
             {
-               writer.f("/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage" + Context.GetInput("subrepeatelement"));
+               writer.SetRepeatPath("/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage" + Context.GetInput("subrepeatelement"));
             }
 
-            writer.P(
+            writer.SetMappings(
              fieldXPathsByXPath,
              "/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage" +
                 this.A(foldername), false);
 
-            writer.m(fullResponse);
+            writer.Parse(fullResponse);
 
-            writer.I();
+            writer.Publish();
          }
          catch (Exception e) 
          {
@@ -317,10 +317,10 @@ namespace ceo190K
             {
                fieldXPathsByXPath.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
                fieldXPathsByXPath.Put("/Envelope/Body/Fault/faultstring", "MessageText");
-               writer.o("");
-               writer.P(fieldXPathsByXPath, "/Envelope/Body/Fault", false);
-               writer.m(fullResponse);
-               SimpleList<OperationItem> responseCodeErrorCnodes = writer.Y() as SimpleList<OperationItem>;
+               writer.SetPrefix("");
+               writer.SetMappings(fieldXPathsByXPath, "/Envelope/Body/Fault", false);
+               writer.Parse(fullResponse);
+               SimpleList<OperationItem> responseCodeErrorCnodes = writer.Items() as SimpleList<OperationItem>;
                e = new OperationException("ExchangeError [" + responseCodeErrorCnodes.Get(0).GetAttribute("ResponseCode") + "]", responseCodeErrorCnodes.Get(0).GetAttribute("MessageText"));
             }
             throw new WrappedOperationException(e);

@@ -13,8 +13,8 @@ namespace ceo190K
         {
             Context = mirorelBox;
             XmlItemReader writer = new XmlItemReader(mirorelBox);
-            writer.o("ews");
-            writer.A(true);
+            writer.SetPrefix("ews");
+            writer.SetTrim(true);
 
             OrderedNameMap fieldXPathsByXPath = new OrderedNameMap();
 
@@ -59,7 +59,7 @@ namespace ceo190K
                 string requestString = var_IN.ResponseContentType();
                 if (requestString.ToLower().Contains("xml"))
                 {
-                    writer.V(requestString);
+                    writer.SetContentType(requestString);
                 }
                 else
                 {
@@ -73,12 +73,12 @@ namespace ceo190K
                     fieldXPathsByXPath.Put("/Envelope/Body/Fault/faultstring", "FaultString");
                     fieldXPathsByXPath.Put("/Envelope/Body/GetUserOofSettingsResponse/ResponseMessage/ResponseCode", "ResponseCode");
                     fieldXPathsByXPath.Put("/Envelope/Body/GetUserOofSettingsResponse/ResponseMessage/MessageText", "MessageText");
-                    writer.o("");
+                    writer.SetPrefix("");
                     // The root base path is used here because the two error shapes sit under
                     // different elements.
-                    writer.P(fieldXPathsByXPath, "/", false);
-                    writer.m(responseString);
-                    SimpleList<OperationItem> errorNodes = writer.Y() as SimpleList<OperationItem>;
+                    writer.SetMappings(fieldXPathsByXPath, "/", false);
+                    writer.Parse(responseString);
+                    SimpleList<OperationItem> errorNodes = writer.Items() as SimpleList<OperationItem>;
                     string errorString = "ExchangeError [<code>]";
                     string faultString = "";
                     OperationItem errorNode = errorNodes.Get(0);
@@ -107,10 +107,10 @@ namespace ceo190K
                 fieldXPathsByXPath.Put("/Envelope/Body/GetUserOofSettingsResponse/OofSettings/ExternalReply/Message", "ExternalReply");
                 // StartTime and EndTime are read from the Duration element, so they appear in the
                 // row only when the server returns a duration.
-                writer.P(fieldXPathsByXPath, "/Envelope/Body/GetUserOofSettingsResponse/OofSettings", false);
-                writer.m(responseString);
+                writer.SetMappings(fieldXPathsByXPath, "/Envelope/Body/GetUserOofSettingsResponse/OofSettings", false);
+                writer.Parse(responseString);
 
-                writer.I();
+                writer.Publish();
             }
             catch (Exception e)
             {
@@ -120,10 +120,10 @@ namespace ceo190K
                 {
                     fieldXPathsByXPath.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
                     fieldXPathsByXPath.Put("/Envelope/Body/Fault/faultstring", "MessageText");
-                    writer.o("");
-                    writer.P(fieldXPathsByXPath, "/Envelope/Body/Fault", false);
-                    writer.m(responseString);
-                    SimpleList<OperationItem> responseCodeErrorCnodes = writer.Y() as SimpleList<OperationItem>;
+                    writer.SetPrefix("");
+                    writer.SetMappings(fieldXPathsByXPath, "/Envelope/Body/Fault", false);
+                    writer.Parse(responseString);
+                    SimpleList<OperationItem> responseCodeErrorCnodes = writer.Items() as SimpleList<OperationItem>;
                     e = new OperationException("ExchangeError [" + responseCodeErrorCnodes.Get(0).GetAttribute("ResponseCode") + "]", responseCodeErrorCnodes.Get(0).GetAttribute("MessageText"));
                 }
                 throw new WrappedOperationException(e);

@@ -26,7 +26,7 @@ namespace ceo190K
       {
          Context = mirorelBox;
          XmlItemReader writer = new XmlItemReader(mirorelBox);
-         writer.o("ews");
+         writer.SetPrefix("ews");
          OrderedNameMap fieldXPathsByXPath = new OrderedNameMap();
 
          // set up variables
@@ -109,7 +109,7 @@ namespace ceo190K
             string requestString = var_IN.ResponseContentType();
             if (requestString.ToLower().Contains("xml"))
             {
-               writer.V(requestString);
+               writer.SetContentType(requestString);
             }
             else
             {
@@ -125,10 +125,10 @@ namespace ceo190K
             fieldXPathsByXPath.Put("/Envelope/Body/MoveItemResponse/ResponseMessages/MoveItemResponseMessage/Items/Message/ItemId@ChangeKey", "ChangeKey");
 
             // 2007, 2010 and 2013
-            writer.P(fieldXPathsByXPath, "/Envelope/Body/MoveItemResponse/ResponseMessages/MoveItemResponseMessage",false);
-            writer.m(responseString);
+            writer.SetMappings(fieldXPathsByXPath, "/Envelope/Body/MoveItemResponse/ResponseMessages/MoveItemResponseMessage",false);
+            writer.Parse(responseString);
 
-            writer.I();
+            writer.Publish();
          }
          catch (Exception e)
          {
@@ -136,10 +136,10 @@ namespace ceo190K
             {
                fieldXPathsByXPath.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
                fieldXPathsByXPath.Put("/Envelope/Body/Fault/faultstring", "MessageText");
-               writer.o("");
-               writer.P(fieldXPathsByXPath, "/Envelope/Body/Fault",false);
-               writer.m(responseString);
-               SimpleList<OperationItem> responseCodeErrorCnodes = writer.Y() as SimpleList<OperationItem>;
+               writer.SetPrefix("");
+               writer.SetMappings(fieldXPathsByXPath, "/Envelope/Body/Fault",false);
+               writer.Parse(responseString);
+               SimpleList<OperationItem> responseCodeErrorCnodes = writer.Items() as SimpleList<OperationItem>;
                e = new OperationException("ExchangeError [" + responseCodeErrorCnodes.Get(0).GetAttribute("ResponseCode") + "]", responseCodeErrorCnodes.Get(0).GetAttribute("MessageText"));
             }
             throw new WrappedOperationException(e);

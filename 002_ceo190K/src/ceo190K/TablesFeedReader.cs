@@ -347,9 +347,9 @@ namespace ceo190K {
 				XmlItemReader reader = new XmlItemReader(Context);
 				OrderedNameMap paths = new OrderedNameMap();
 				paths.Put("/feed/title", "name");
-				reader.P(paths, "/feed", false);
-				reader.m(url);
-				SimpleList<OperationItem> rows = reader.Y();
+				reader.SetMappings(paths, "/feed", false);
+				reader.Parse(url);
+				SimpleList<OperationItem> rows = reader.Items();
 				currentEntity = new FeedTableEntry();
 				// Without a feed title, the name falls back to the text after the last '/' of J.
 				currentEntity.G = rows.Size() == 0 ? StringHelpers.Substring(ServiceRoot,

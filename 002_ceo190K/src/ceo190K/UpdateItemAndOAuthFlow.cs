@@ -15,7 +15,7 @@ namespace ceo190K {
         public void Run(OperationContext inputs) {
             Context = inputs;
             XmlItemReader outputs = new XmlItemReader(inputs);
-            outputs.o("ews");
+            outputs.SetPrefix("ews");
             OrderedNameMap xpaths = new OrderedNameMap();
             CreateRequest();
             if (AL.IsMacOS()) {
@@ -80,7 +80,7 @@ namespace ceo190K {
                     // Any response body that does not contain "xml" (case-insensitive) is rejected
                     // as a 500 error before the result is parsed.
                     if (responseXml.ToLower().Contains("xml")) {
-                        outputs.V(responseXml);
+                        outputs.SetContentType(responseXml);
                     } else {
                         throw OperationErrors.Create("500", "Invalid XML markup. Expected xml, but instead found [{0}].", responseXml);
                     }
@@ -94,17 +94,17 @@ namespace ceo190K {
                         string itemPath = AL.Format(itemsPath, N(folderName));
                         xpaths.Put(itemPath + "@Id", "ItemId");
                         xpaths.Put(itemPath + "@ChangeKey", "ChangeKey");
-                        outputs.P(xpaths, itemPath, false);
-                        outputs.m(response);
-                        outputs.I();
+                        outputs.SetMappings(xpaths, itemPath, false);
+                        outputs.Parse(response);
+                        outputs.Publish();
                     } else {
                         xpaths.Put("/Envelope/Body/UpdateItemResponse/ResponseMessages/UpdateItemResponseMessage/ResponseCode", "ResponseCode");
                         xpaths.Put("/Envelope/Body/UpdateItemResponse/ResponseMessages/UpdateItemResponseMessage/MessageText", "MessageText");
                         // Clearing the output name lets the error row be read back as row 0 below.
-                        outputs.o("");
-                        outputs.P(xpaths, "/Envelope/Body/UpdateItemResponse/ResponseMessages/UpdateItemResponseMessage", false);
-                        outputs.m(response);
-                        SimpleList<OperationItem> rows = outputs.Y();
+                        outputs.SetPrefix("");
+                        outputs.SetMappings(xpaths, "/Envelope/Body/UpdateItemResponse/ResponseMessages/UpdateItemResponseMessage", false);
+                        outputs.Parse(response);
+                        SimpleList<OperationItem> rows = outputs.Items();
                         // A non-success response is turned into an exception that carries the
                         // server's ResponseCode and MessageText.
                         throw new OperationException("ExchangeError [" + rows.Get(0).GetAttribute("ResponseCode") + "]", rows.Get(0).GetAttribute("MessageText"));
@@ -117,10 +117,10 @@ namespace ceo190K {
                     if (!AL.IsNullOrEmpty(response) && response.IndexOf("<s:Fault>") > -1) {
                         xpaths.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
                         xpaths.Put("/Envelope/Body/Fault/faultstring", "MessageText");
-                        outputs.o("");
-                        outputs.P(xpaths, "/Envelope/Body/Fault", false);
-                        outputs.m(response);
-                        SimpleList<OperationItem> faultRows = outputs.Y();
+                        outputs.SetPrefix("");
+                        outputs.SetMappings(xpaths, "/Envelope/Body/Fault", false);
+                        outputs.Parse(response);
+                        SimpleList<OperationItem> faultRows = outputs.Items();
                         ex = new OperationException("ExchangeError [" + faultRows.Get(0).GetAttribute("ResponseCode") + "]", faultRows.Get(0).GetAttribute("MessageText"));
                     }
 

@@ -369,9 +369,9 @@ namespace ceo190K
 			XmlItemReader p = new XmlItemReader(_oRequest);
 			// The same XPath marks both the rows and the source, so each Mailbox element becomes
 			// one row with its name and email address.
-			p.P(null, "/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage/Items/CalendarItem/" + attendeeType + "/Attendee/Mailbox", true);
-			p.m(response);
-			SimpleList<OperationItem> rows = p.Y();
+			p.SetMappings(null, "/Envelope/Body/GetItemResponse/ResponseMessages/GetItemResponseMessage/Items/CalendarItem/" + attendeeType + "/Attendee/Mailbox", true);
+			p.Parse(response);
+			SimpleList<OperationItem> rows = p.Items();
 
 			// Loop through them and stuff them into our new List
 			foreach (OperationItem t in rows)

@@ -19,7 +19,7 @@ namespace ceo190K {
     public void Run(OperationContext mirorel) {
       Context = mirorel;
       XmlItemReader log = new XmlItemReader(mirorel);
-      log.o("ews");
+      log.SetPrefix("ews");
 
       OrderedNameMap responseSchema = new OrderedNameMap();
       CreateRequest();
@@ -79,7 +79,7 @@ namespace ceo190K {
         // A reply that does not mention "xml" anywhere, such as an HTML error page, is rejected as
         // a 500 error instead of being parsed.
         if (tempDirty.ToLower().Contains("xml")) {
-          log.V(tempDirty);
+          log.SetContentType(tempDirty);
         } else {
           throw OperationErrors.Create("500", "Invalid XML markup. Expected xml, but instead found [{0}].", tempDirty);
         }
@@ -88,10 +88,10 @@ namespace ceo190K {
         responseSchema.Put(itemBase + "/ResponseCode", "ResponseCode");
         responseSchema.Put(itemBase + "/MessageText", "MessageText");
 
-        log.P(responseSchema, itemBase, false);
+        log.SetMappings(responseSchema, itemBase, false);
 
-        log.m(xml);
-        log.I();
+        log.Parse(xml);
+        log.Publish();
 
         return;
       }
@@ -103,10 +103,10 @@ namespace ceo190K {
           responseSchema.Put("/Envelope/Body/Fault/faultstring", "MessageText");
 
           // The timer is restarted with an empty name before the fault is parsed.
-          log.o("");
-          log.P(responseSchema, "/Envelope/Body/Fault", false);
-          log.m(xml);
-          SimpleList<OperationItem> dr = log.Y();
+          log.SetPrefix("");
+          log.SetMappings(responseSchema, "/Envelope/Body/Fault", false);
+          log.Parse(xml);
+          SimpleList<OperationItem> dr = log.Items();
           // A fault reply is expected to give at least one record; the first record's code and
           // string make up the error.
           ex1 = new OperationException("ExchangeError [" + dr.Get(0).GetAttribute("ResponseCode") + "]", dr.Get(0).GetAttribute("MessageText"));

@@ -15,7 +15,7 @@ namespace ceo190K {
     public void Run(OperationContext mirorel) {
       Context = mirorel;
       XmlItemReader log = new XmlItemReader(mirorel);
-      log.o("ews");
+      log.SetPrefix("ews");
 
       OrderedNameMap responseSchema = new OrderedNameMap();
 
@@ -48,7 +48,7 @@ namespace ceo190K {
         string tempDirty = xtw.ResponseContentType();
 
         if (tempDirty.ToLower().Contains("xml")) {
-          log.V(tempDirty);
+          log.SetContentType(tempDirty);
         } else {
           throw OperationErrors.Create("500", "Invalid XML markup. Expected xml, but instead found [{0}].", tempDirty);
         }
@@ -60,10 +60,10 @@ namespace ceo190K {
           responseSchema.Put("/Envelope/Body/UpdateFolderResponse/ResponseMessages/UpdateFolderResponseMessage/MessageText", "MessageText");
 
           // The timer is restarted with an empty name before the error message is parsed.
-          log.o("");
-          log.P(responseSchema, "/Envelope/Body/UpdateFolderResponse/ResponseMessages/UpdateFolderResponseMessage", false);
-          log.m(xml);
-          SimpleList<OperationItem> dr = log.Y();
+          log.SetPrefix("");
+          log.SetMappings(responseSchema, "/Envelope/Body/UpdateFolderResponse/ResponseMessages/UpdateFolderResponseMessage", false);
+          log.Parse(xml);
+          SimpleList<OperationItem> dr = log.Items();
           throw new OperationException("ExchangeError [" + dr.Get(0).GetAttribute("ResponseCode") + "]", dr.Get(0).GetAttribute("MessageText"));
         }
 
@@ -75,10 +75,10 @@ namespace ceo190K {
           responseSchema = new OrderedNameMap();
           responseSchema.Put(folders + "@Id", "FolderId");
           responseSchema.Put(folders + "@ChangeKey", "ChangeKey");
-          log.P(responseSchema, folders, false);
-          log.m(xml);
+          log.SetMappings(responseSchema, folders, false);
+          log.Parse(xml);
 
-          log.I();
+          log.Publish();
         }
       }
       catch (Exception ex1) {
@@ -88,10 +88,10 @@ namespace ceo190K {
           responseSchema.Put("/Envelope/Body/Fault/faultcode", "ResponseCode");
           responseSchema.Put("/Envelope/Body/Fault/faultstring", "MessageText");
 
-          log.o("");
-          log.P(responseSchema, "/Envelope/Body/Fault", false);
-          log.m(xml);
-          SimpleList<OperationItem> dr = log.Y();
+          log.SetPrefix("");
+          log.SetMappings(responseSchema, "/Envelope/Body/Fault", false);
+          log.Parse(xml);
+          SimpleList<OperationItem> dr = log.Items();
           ex1 = new OperationException("ExchangeError [" + dr.Get(0).GetAttribute("ResponseCode") + "]", dr.Get(0).GetAttribute("MessageText"));
         }
         throw new WrappedOperationException(ex1);
