@@ -107,7 +107,7 @@ namespace GoogleSheets {
          ojDcxt.YT("repeatelementxpath", "/json");
 
          // The response is handled asynchronously through this object's OnResponse.
-         olEContext.xV(new ResultStep(), ojDcxt, this);
+         olEContext.RunWithListener(new ResultStep(), ojDcxt, this);
       }
 
       public void OnResponse(Item oDResultOfFirstNode) {

@@ -222,7 +222,7 @@ namespace GoogleSheets {
                     dbf.YT("query", "mimeType='application/vnd.google-apps.spreadsheet'");
                 }
                 dbf.YT("authtoken", dbf.Hr("token"));
-                P.ao(new ListResourcesOperation(), this.dbf);
+                P.RunForRows(new ListResourcesOperation(), this.dbf);
             }
             else
 				base.Send();

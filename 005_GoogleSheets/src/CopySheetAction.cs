@@ -42,7 +42,7 @@ namespace GoogleSheets {
 
 
             // Invoke the API 
-            Item[] nodes = OlEobj_caller.ao(new ResultStep(), ojDcxt);
+            Item[] nodes = OlEobj_caller.RunForRows(new ResultStep(), ojDcxt);
 
             Item tempXojC = OlEobj_caller.lo();
 
@@ -59,7 +59,7 @@ namespace GoogleSheets {
                     // RenameSheetAction reads DestinationSpreadsheetId and sheetid from this same
                     // context, so the rename targets the copy in the destination spreadsheet.
                     ojDcxt.YT("SheetId", newSheetId);
-                    olEContext.ao(new RenameSheetAction(), ojDcxt);
+                    olEContext.RunForRows(new RenameSheetAction(), ojDcxt);
                 }
                     tempXojC.YT("Success", "true");
             } else

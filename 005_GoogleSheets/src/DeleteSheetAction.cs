@@ -45,7 +45,7 @@ namespace GoogleSheets {
             ojDcxt.YT("postdata", sb.ToString());
             ojDcxt.YT("isstoredprocedure", "true");
 
-            olEcontext.xV(new ResultStep(), ojDcxt, this);
+            olEcontext.RunWithListener(new ResultStep(), ojDcxt, this);
 
          }
       

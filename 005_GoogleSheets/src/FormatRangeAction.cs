@@ -100,7 +100,7 @@ namespace GoogleSheets {
             ojDCxt.YT("requesttype", "POST");
             ojDCxt.YT("postdata", json.ToString());
 
-            olEContext.xV(new ResultStep(), ojDCxt, this);
+            olEContext.RunWithListener(new ResultStep(), ojDCxt, this);
          }
       
 

@@ -27,7 +27,7 @@ namespace GoogleSheets {
 				}
 				iterator=new IteratorState();
 				P.ae("OpSettings",((OperationContext)this).s);
-				iterator.A=P.aZ(processor,dbf);
+				iterator.A=P.RunAsIterator(processor,dbf);
 				int timeout=ErrorContext.YD(P.HY("Timeout"),300);
 				// Timeout is never below 300, e.g. 120 becomes 300 and 600 stays 600.
 				iterator.A.bV(timeout>300?timeout:300);

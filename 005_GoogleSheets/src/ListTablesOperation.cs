@@ -103,7 +103,7 @@ namespace GoogleSheets {
 					dbf.YT("url", url);
 					try
 					{
-						sheetRows = P.ao(new ResultStep(), dbf);
+						sheetRows = P.RunForRows(new ResultStep(), dbf);
 					}
 					catch (Exception exception)
 					{
@@ -153,7 +153,7 @@ namespace GoogleSheets {
 			remainingRetries -= 1;
 			try
 			{
-				return context.ao(new ResultStep(), request);
+				return context.RunForRows(new ResultStep(), request);
 			}
 			catch (ApiException ex)
 			{
@@ -229,13 +229,13 @@ namespace GoogleSheets {
 
 			try
 			{
-				P.xV(new ListResourcesOperation(), dbf, this);
+				P.RunWithListener(new ListResourcesOperation(), dbf, this);
 				// ProcessRow sets nextPageToken from each row, so paging stops once a page comes
 				// back without a token.
 				while (nextPageToken != null)
 				{
 					dbf.YT("NextPageToken", nextPageToken);
-					P.xV(new ListResourcesOperation(), dbf, this);
+					P.RunWithListener(new ListResourcesOperation(), dbf, this);
 				}
 			}
 			catch (ApiException ex)
@@ -252,7 +252,7 @@ namespace GoogleSheets {
 			// requests do not inherit the name filter.
 			dbf.YT("query", BuildNameQuery(names, dbf));
 			dbf.YT("skipChildren", "true");
-			Item[] folders = P.xN(new ListResourcesOperation(), dbf, null);
+			Item[] folders = P.RunForRows(new ListResourcesOperation(), dbf, null);
             dbf.HJ("query");
 			ExpressionList<string> ids = new ExpressionList<string>();
 			if (folders.Length > 0)
@@ -271,7 +271,7 @@ namespace GoogleSheets {
 		private ExpressionList<string> ResolveSpreadsheetIds(ExpressionList<string> names)
 		{
 			dbf.YT("query", BuildNameQuery(names, dbf));
-			Item[] files = P.xN(new ListResourcesOperation(), dbf, null);
+			Item[] files = P.RunForRows(new ListResourcesOperation(), dbf, null);
             dbf.HJ("query");
 			ExpressionList<string> ids = new ExpressionList<string>();
 			if (files.Length > 0)

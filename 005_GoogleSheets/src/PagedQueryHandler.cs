@@ -39,13 +39,13 @@ namespace GoogleSheets
             if (!ErrorContext.fY(a.HY("rows@next")))
             {
                 rowCount = pageSize + 1;
-                a.UU(this.CreateHandler(), a.lG(), this, null);
+                a.RunWithListener(this.CreateHandler(), a.lG(), this, null);
             }
             else
             {
                 // On a first request, a result shorter than one page is flushed here after the
                 // operation ends, and an empty result still writes the header.
-                a.UU(this.CreateHandler(), a.lG(), this, null);
+                a.RunWithListener(this.CreateHandler(), a.lG(), this, null);
                 FlushPage();
             }
         }

@@ -26,7 +26,7 @@ namespace GoogleSheets
             ErrorContext.az(a.lG(), oTracker, false);
             oTracker.YT("FromRecordsAffected", "true");
             // Passing this as the listener makes the inner operation call AddRecord for each row.
-            a.xV(this.innerOperation, oTracker, this);
+            a.RunWithListener(this.innerOperation, oTracker, this);
             // If defaultToOne is set and no records came back, the count written is 1; otherwise
             // it is the number of records.
             if (!(this.defaultToOne && this.records.GetCount() == 0))

@@ -28,7 +28,7 @@ namespace GoogleSheets {
             request.YT("requesttype", "post");
             request.YT("postdata", json.ToString());
 
-            oEContext.aM(new ResultStep(), request);
+            oEContext.Run(new ResultStep(), request);
 
             
         }//main

@@ -88,7 +88,7 @@ namespace GoogleSheets
             // Find the worksheet
             string editLink = "", rowCount = "", colCount = "";
             string oldName = context.HY("oldName");
-            foreach (Item sheet in context.ao(new ListWorksheetsOperation(), parameters))
+            foreach (Item sheet in context.RunForRows(new ListWorksheetsOperation(), parameters))
             {
                 if (sheet.Hr("ggl:sheetname").Equals(oldName))
                 {

@@ -39,7 +39,7 @@ namespace GoogleSheets {
             ojDCxt.YT("postdata", json.ToString());
             ojDCxt.YT("requesttype", "post");
             // Unlike the actions above, this one registers no OnResponse callback.
-            olEContext.aM(new ResultStep(), ojDCxt);
+            olEContext.Run(new ResultStep(), ojDCxt);
         }
 
         /// <summary>
@@ -53,7 +53,7 @@ namespace GoogleSheets {
             o.YT("SheetId", sheetId);
             o.YT("ColumnCount", columnCount);
             o.YT("RowCount", rowCount);
-            ctx.aM(new SheetDimensionsAction(), o);
+            ctx.Run(new SheetDimensionsAction(), o);
 
         }
 

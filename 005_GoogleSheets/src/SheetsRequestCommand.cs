@@ -24,7 +24,7 @@ namespace GoogleSheets
 
     public virtual void AppendRows()
     {
-      this.P.aM(new ConnectionIdEvent(), dbf); //GET
+      this.P.Run(new ConnectionIdEvent(), dbf); //GET
     }
 
     //Serializer layer

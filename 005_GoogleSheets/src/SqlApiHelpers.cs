@@ -2132,7 +2132,7 @@ namespace GoogleSheets
 			{
 				Item request = ApiRequestFactory.K();
 				request.YT("connectionid", text);
-				context.aM(new ConnectionIdEvent(), request);
+				context.Run(new ConnectionIdEvent(), request);
 			}
 		}
 		public static void MapColumnAliases(ObjectMap columnIndexes, ColumnSet columns, string extraInfoName)

@@ -22,7 +22,7 @@ namespace GoogleSheets.Tests {
 			Item item = new Item();
 			item.YT("count", count);
 			if (fail) item.YT("fail", "true");
-			RowIterator rows = context.aZ(new Numbers(), item);
+			RowIterator rows = context.RunAsIterator(new Numbers(), item);
 			rows.bV(5);
 			rows.ba(1);
 			rows.bY(1);

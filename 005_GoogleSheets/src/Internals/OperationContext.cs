@@ -60,13 +60,13 @@ namespace GoogleSheets {
 		protected internal void t(IApiMethod step, Item request, object listener, RequestSettings settings) {
 			WriteSettings(request, settings);
 			IRowSource sink = listener as IRowSource;
-			P.xV(step, request, sink == null ? null : new RowForwarder(P, sink));
+			P.RunWithListener(step, request, sink == null ? null : new RowForwarder(P, sink));
 		}
 
 		/// <summary>Sends the request of the settings through the step; its rows are pushed as the operation's.</summary>
 		protected internal void F(IApiMethod step, Item request, RequestSettings settings) {
 			WriteSettings(request, settings);
-			foreach (Item row in P.ao(step, request)) {
+			foreach (Item row in P.RunForRows(step, request)) {
 				ConnectionHelpers.CopyParameters(row, P.lM());
 				P.le();
 			}
@@ -200,7 +200,7 @@ namespace GoogleSheets {
 			IApiMethod operation = Resolve(name, request);
 			if (operation == null)
 				throw new ApiException("500", "The operation [" + name + "] is not supported.");
-			foreach (Item record in context.ao(operation, request)) {
+			foreach (Item record in context.RunForRows(operation, request)) {
 				PrepareRecord(record);
 				ConnectionHelpers.CopyParameters(record, context.lM());
 				context.le();

@@ -21,12 +21,12 @@ namespace GoogleSheets {
 		void aG(string title, object details);
 		object Hb(string name);
 		void ae(string name, object value);
-		void xV(IApiMethod operation, Item item, object listener);
-		void UU(IApiMethod operation, Item item, object listener, object options);
-		Item[] ao(IApiMethod operation, Item item);
-		void aM(IApiMethod operation, Item item);
-		Item[] xN(IApiMethod operation, Item item, object listener);
-		RowIterator aZ(IApiMethod operation, Item item);
+		void RunWithListener(IApiMethod operation, Item item, object listener);
+		void RunWithListener(IApiMethod operation, Item item, object listener, object options);
+		Item[] RunForRows(IApiMethod operation, Item item);
+		void Run(IApiMethod operation, Item item);
+		Item[] RunForRows(IApiMethod operation, Item item, object listener);
+		RowIterator RunAsIterator(IApiMethod operation, Item item);
 	}
 
 	/// <summary>An operation: it runs in a request context.</summary>

@@ -59,12 +59,12 @@ namespace GoogleSheets {
 			return child;
 		}
 
-		public void xV(IApiMethod operation, Item item, object listener) { Run(operation, item, listener); }
-		/// <summary>Runs an operation on an item, its rows to the listener (xV; no caller gives options).</summary>
-		public void UU(IApiMethod operation, Item item, object listener, object options) { Run(operation, item, listener); }
-		public Item[] ao(IApiMethod operation, Item item) { return Run(operation, item, null).GetRows(); }
-		public void aM(IApiMethod operation, Item item) { Run(operation, item, null); }
-		public Item[] xN(IApiMethod operation, Item item, object listener) { return Run(operation, item, listener).GetRows(); }
-		public RowIterator aZ(IApiMethod operation, Item item) { return new RowIterator(delegate(object rowListener) { Run(operation, item, rowListener); }); }
+		public void RunWithListener(IApiMethod operation, Item item, object listener) { Run(operation, item, listener); }
+		/// <summary>Runs an operation on an item, its rows to the listener (as RunWithListener with no options; no caller gives options).</summary>
+		public void RunWithListener(IApiMethod operation, Item item, object listener, object options) { Run(operation, item, listener); }
+		public Item[] RunForRows(IApiMethod operation, Item item) { return Run(operation, item, null).GetRows(); }
+		public void Run(IApiMethod operation, Item item) { Run(operation, item, null); }
+		public Item[] RunForRows(IApiMethod operation, Item item, object listener) { return Run(operation, item, listener).GetRows(); }
+		public RowIterator RunAsIterator(IApiMethod operation, Item item) { return new RowIterator(delegate(object rowListener) { Run(operation, item, rowListener); }); }
 	}
 }
