@@ -19,9 +19,9 @@ namespace GoogleSheets {
 		 public void Execute(IRequestContext olEContext) 	{ //main 
          // Kept so OnResponse can write the result back to the same context.
          OlEobj_caller = olEContext;
-		 Item ojDcxt = olEContext.lo();
+		 Item ojDcxt = olEContext.NewItem();
 
-         ErrorContext.az(olEContext.lG(), ojDcxt, false);
+         ErrorContext.az(olEContext.GetInputItem(), ojDcxt, false);
 
          string sTitle = olEContext.HY("title");
          // The three flags always end up as "true" or "false", so these pairs are always emitted,
@@ -112,9 +112,9 @@ namespace GoogleSheets {
 
       public void OnResponse(Item oDResultOfFirstNode) {
          // Clears whatever output the call produced, so only the Success flag is returned.
-         OlEobj_caller.lM().HJ("*");
+         OlEobj_caller.GetOutputItem().HJ("*");
          OlEobj_caller.ar("Success", "true");
-         OlEobj_caller.le();
+         OlEobj_caller.PushOutput();
       }
    }
 }

@@ -14,8 +14,8 @@ namespace GoogleSheets
 				int num = 0;
 				while (num < this.pendingRows.m())
 				{
-					this.context.lM().bc(this.pendingRows.K(num));
-					this.context.le();
+					this.context.GetOutputItem().bc(this.pendingRows.K(num));
+					this.context.PushOutput();
 					num++;
 				}
 				this.pendingRows = new GrowableList<GrowableList<object>>();
@@ -67,8 +67,8 @@ namespace GoogleSheets
 							this.columnMap.p(this.currentRow.K(num), num);
 							num++;
 						}
-						this.context.lM().He(true);
-						this.context.lM().HZ(this.columnMap);
+						this.context.GetOutputItem().He(true);
+						this.context.GetOutputItem().HZ(this.columnMap);
 						this.headerRead = true;
 					}
 					else if (this.currentRow.m() > 0 || this.keepEmptyRows)

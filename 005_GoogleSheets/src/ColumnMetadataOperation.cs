@@ -129,7 +129,7 @@ namespace GoogleSheets {
 						P.ar(key,(string)column.GetExtras().O(key));
 					}
 					// Ends one output row per column.
-					P.le();
+					P.PushOutput();
 				}
 			} finally {
 				if(columnEnumerator!=null) {

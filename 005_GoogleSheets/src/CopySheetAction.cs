@@ -17,9 +17,9 @@ namespace GoogleSheets {
 		 /// </summary>
 		 public void Execute(IRequestContext olEContext) 	{ //main 
             OlEobj_caller = olEContext;
-			Item ojDcxt = olEContext.lo();
+			Item ojDcxt = olEContext.NewItem();
 
-			ErrorContext.az(olEContext.lG(), ojDcxt, false);
+			ErrorContext.az(olEContext.GetInputItem(), ojDcxt, false);
 
             string sSpreadSheetId = olEContext.HY("SpreadsheetId");
             string sSheetId = olEContext.HY("SheetId");
@@ -44,7 +44,7 @@ namespace GoogleSheets {
             // Invoke the API 
             Item[] nodes = OlEobj_caller.RunForRows(new ResultStep(), ojDcxt);
 
-            Item tempXojC = OlEobj_caller.lo();
+            Item tempXojC = OlEobj_caller.NewItem();
 
 
             // Set the values to return
@@ -66,9 +66,9 @@ namespace GoogleSheets {
                 tempXojC.YT("Success", "false");
 
             // The result row is built in a fresh writer and then copied into the caller's output.
-            ConnectionHelpers.CopyParameters(tempXojC, OlEobj_caller.lM());
+            ConnectionHelpers.CopyParameters(tempXojC, OlEobj_caller.GetOutputItem());
 
-            OlEobj_caller.le();
+            OlEobj_caller.PushOutput();
 
 
          }

@@ -76,7 +76,7 @@ namespace GoogleSheets
 		{
 			// Counts each row read, and the row is then committed to the request.
 			this.Mode++;
-			c.le();
+			c.PushOutput();
 		}
 	}
 }

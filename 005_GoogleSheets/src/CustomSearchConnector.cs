@@ -38,13 +38,13 @@ namespace GoogleSheets
 		public void AdvancePage(IRequestContext context)
 		{
 			this.pageCount++;
-			Item row = context.lM();
+			Item row = context.GetOutputItem();
 			// After an error page, a "message" field in the row is rethrown as a 500 with that
 			// message. Without a message, a generic 500 is thrown instead.
 			bool flag = !ClosedMetadataError || ErrorContext.fY(row.Yk("message", 0));
 			if (!flag)
 			{
-				throw new ApiException("500", context.lM().Yk("message", 0));
+				throw new ApiException("500", context.GetOutputItem().Yk("message", 0));
 			}
 			flag = !ClosedMetadataError || !ErrorContext.fY(row.Yk("message", 0));
 			if (!flag)
@@ -69,14 +69,14 @@ namespace GoogleSheets
 				requestUrl = SetQueryParam(requestUrl, "start", Convert.ToString(resultsSoFar + pageCount));
 				// No next link is offered when totalResults is missing, when every result has been
 				// reached, or when the next start would be 100 or more.
-				flag = ErrorContext.fY(context.lM().Yk("totalResults", 0)) || (pageCount + resultsSoFar) >= Int64.Parse(context.lM().Yk("totalResults", 0)) || !((pageCount + resultsSoFar) < 100);
+				flag = ErrorContext.fY(context.GetOutputItem().Yk("totalResults", 0)) || (pageCount + resultsSoFar) >= Int64.Parse(context.GetOutputItem().Yk("totalResults", 0)) || !((pageCount + resultsSoFar) < 100);
 				if (!flag)
 				{
 					// The next link carries the URL and the new offset joined by "|".
 					context.ar("rows@next", requestUrl + "|" + (pageCount + resultsSoFar));
 				}
 			}
-			context.le();
+			context.PushOutput();
 		}
 
 		//Execute: This will handle the inputs and outputs of the operation.
@@ -85,16 +85,16 @@ namespace GoogleSheets
 			requestUrl = context.HY("url");
 			// Both the search id and the API key must be present in the connection string before
 			// any request is sent.
-			bool flag = !ErrorContext.fY(context.lG().Hr("CustomSearchId")) && !ErrorContext.fY(context.lG().Hr("ApiKey"));
+			bool flag = !ErrorContext.fY(context.GetInputItem().Hr("CustomSearchId")) && !ErrorContext.fY(context.GetInputItem().Hr("ApiKey"));
 			if (!flag)
 			{
 				throw new ApiException("403", "You have not entered all the required fields in the connection string, please refer to documentation to see which fields are required.");
 			}
-			requestUrl = SetQueryParam(requestUrl, "cx", context.lG().Hr("CustomSearchId"));
-			requestUrl = SetQueryParam(requestUrl, "key", context.lG().Hr("ApiKey"));
+			requestUrl = SetQueryParam(requestUrl, "cx", context.GetInputItem().Hr("CustomSearchId"));
+			requestUrl = SetQueryParam(requestUrl, "key", context.GetInputItem().Hr("ApiKey"));
 			try
 			{
-				settings = new HttpClientSettings(context.lG());
+				settings = new HttpClientSettings(context.GetInputItem());
 				//Set the content type of the connection.
 				settings.p(JsonContentType);
 				settings.bJ(requestUrl);

@@ -14,9 +14,9 @@ namespace GoogleSheets {
 		 /// </summary>
 		 public void Execute(IRequestContext olEcontext) 	{ //main 
             OlE_caller = olEcontext;
-			Item ojDcxt = olEcontext.lo();
+			Item ojDcxt = olEcontext.NewItem();
 
-			ErrorContext.az(olEcontext.lG(), ojDcxt, false);
+			ErrorContext.az(olEcontext.GetInputItem(), ojDcxt, false);
 
             string sSheetId = olEcontext.HY("Sheetid");
             // Both ids are required; the request cannot name a sheet without them.
@@ -54,9 +54,9 @@ namespace GoogleSheets {
       /// Clears the returned data and reports only Success=true.
       /// </summary>
       public void OnResponse(Item oDResultOfFirstNode) {
-            OlE_caller.lM().HJ("*");
+            OlE_caller.GetOutputItem().HJ("*");
             OlE_caller.ar("Success", "true");
-            OlE_caller.le();
+            OlE_caller.PushOutput();
          }
    }
 

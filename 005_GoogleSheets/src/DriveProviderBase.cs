@@ -130,7 +130,7 @@ namespace GoogleSheets {
 
       // Set user-defined internal configs, if any were specified
       if(Config.Ha("internalconfig") > 0) {
-        int configCount = Config.lG().HG("internalconfig");
+        int configCount = Config.GetInputItem().HG("internalconfig");
         for(int confx = 0; confx < configCount; confx++) {
           Connection.AT(Config.aS("internalconfig", confx));
         }
@@ -401,7 +401,7 @@ namespace GoogleSheets {
       }
 
        // Return the result
-      context.le();
+      context.PushOutput();
     }
   }
 
@@ -433,7 +433,7 @@ namespace GoogleSheets {
       context.ar("Id", id);
 
        // Return the result
-      context.le();
+      context.PushOutput();
     }
   }
 
@@ -494,7 +494,7 @@ namespace GoogleSheets {
       }
 
        // Return the result
-      context.le();
+      context.PushOutput();
     }
   }
 
@@ -558,7 +558,7 @@ namespace GoogleSheets {
       }
 
        // Return the result
-      context.le();
+      context.PushOutput();
     }
   }
 
@@ -595,7 +595,7 @@ namespace GoogleSheets {
       }
 
       context.ar("Success", "TRUE");
-      context.le();
+      context.PushOutput();
     }
   }
 
@@ -628,7 +628,7 @@ namespace GoogleSheets {
       }
 
       context.ar("Success", "TRUE");
-      context.le();
+      context.PushOutput();
     }
   }
 
@@ -661,7 +661,7 @@ namespace GoogleSheets {
       }
 
       context.ar("Success", "TRUE");
-      context.le();
+      context.PushOutput();
     }
   }
 
@@ -702,7 +702,7 @@ namespace GoogleSheets {
       }
 
       context.ar("Success", "TRUE");
-      context.le();
+      context.PushOutput();
     }
   }
 
@@ -743,7 +743,7 @@ namespace GoogleSheets {
       } else {
         context.ar("Success", "FALSE");
       }
-      context.le();
+      context.PushOutput();
     }
 
     /* The content to upload: the LocalFile, else the FileData in its Encoding (NONE or BASE64). */
@@ -780,7 +780,7 @@ namespace GoogleSheets {
 
       context.ar("Success", ErrorContext.fY(id) ? "FALSE" : "TRUE");
       context.ar("Id", ErrorContext.YI(id, this.ResourceId));
-      context.le();
+      context.PushOutput();
     }
   }
 
@@ -890,7 +890,7 @@ namespace GoogleSheets {
           context.ar("OldPageToken",   nextPageToken);
         }
 
-        context.le();
+        context.PushOutput();
       }
     }
   }
@@ -971,7 +971,7 @@ namespace GoogleSheets {
           context.ar("OldPageToken",   nextPageToken);
         }
 
-        context.le();
+        context.PushOutput();
       }
     }
   }
@@ -1036,7 +1036,7 @@ namespace GoogleSheets {
           context.ar("OldPageToken",   nextPageToken);
         }
 
-        context.le();
+        context.PushOutput();
       }
     }
   }

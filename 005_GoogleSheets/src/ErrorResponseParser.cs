@@ -130,7 +130,7 @@ namespace GoogleSheets
     /// </summary>
     private void ParseSettings(IRequestContext context)
     {
-      Item settings = context.lG();
+      Item settings = context.GetInputItem();
       if (0 < settings.HG("errormessagepath")) {
 		  this.MessagePaths = new GrowableList<string>();
 		for (int i = 0; i < settings.HG("errormessagepath"); i++) {

@@ -375,7 +375,7 @@ namespace GoogleSheets
 				serviceUrl.bH(ErrorContext.fV(currentOperationState.HY("language").ToLower()));
 			}
 
-            response = new HttpClientSettings(currentOperationState.lG());
+            response = new HttpClientSettings(currentOperationState.GetInputItem());
             request = new HttpRequest(response);
             response.bJ(serviceUrl.ToString());
 
@@ -581,7 +581,7 @@ namespace GoogleSheets
 
 			this.agt = currentOperationState;
 
-            response = new HttpClientSettings(currentOperationState.lG());
+            response = new HttpClientSettings(currentOperationState.GetInputItem());
             request = new HttpRequest(response);
 
             serviceUrl = new TextBuilder();

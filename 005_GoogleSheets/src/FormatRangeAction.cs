@@ -17,9 +17,9 @@ namespace GoogleSheets {
 		 /// </summary>
 		 public void Execute(IRequestContext olEContext) 	{ //main 
             this.olEContext = olEContext;
-            Item ojDCxt = olEContext.lo();
+            Item ojDCxt = olEContext.NewItem();
 
-            ErrorContext.az(olEContext.lG(), ojDCxt, false);
+            ErrorContext.az(olEContext.GetInputItem(), ojDCxt, false);
 
             string sSpreadsheetid = olEContext.HY("spreadsheetid"); 
             if (ErrorContext.fY(sSpreadsheetid)) {
@@ -105,9 +105,9 @@ namespace GoogleSheets {
       
 
       public void OnResponse(Item oDResultOfFirstNode) {
-            this.olEContext.lM().HJ("*");
+            this.olEContext.GetOutputItem().HJ("*");
             this.olEContext.ar("Success", "true");
-            this.olEContext.le();
+            this.olEContext.PushOutput();
          }
 
         /// <summary>

@@ -170,7 +170,7 @@ namespace GoogleSheets
 					a_.Add("a");
 				}
 
-				a.lM().bc(a_);
+				a.GetOutputItem().bc(a_);
 			}
 		}
 	}

@@ -90,7 +90,7 @@ namespace GoogleSheets {
 		}
 
 		public virtual void FlushRows(Item row) {
-			P.le();
+			P.PushOutput();
 			return;
 		}
 

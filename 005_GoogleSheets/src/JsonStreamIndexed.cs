@@ -275,7 +275,7 @@ namespace GoogleSheets
             while (base.o.q())
             {
                 base.m();
-                Item e = this.h.lM();
+                Item e = this.h.GetOutputItem();
                 e.He(true);
                 e.bc(base.o.F());
                 e.HZ(base.o.u());
@@ -285,7 +285,7 @@ namespace GoogleSheets
                 {
                     if (base.t == null)
                     {
-                        this.h.le();
+                        this.h.PushOutput();
                     }
                     else
                     {

@@ -399,7 +399,7 @@ namespace GoogleSheets {
 			P.ar("other:Culture", sheet.Culture);
 			P.ar("other:Range", sheet.Range);
 			P.ar("other:IsUserDefine", ErrorContext.fx(sheet.IsUserDefined));
-			P.le();
+			P.PushOutput();
 		}
 
 		public sealed class TableDefinition

@@ -30,7 +30,7 @@ namespace GoogleSheets
 			// same layout.
 			if (!mapped)
 			{
-				SqlApiHelpers.MapResultColumns(a.Ha(), columns, context.lG(), mirrorMap, "other:mirror");
+				SqlApiHelpers.MapResultColumns(a.Ha(), columns, context.GetInputItem(), mirrorMap, "other:mirror");
 				mapped = true;
 			}
 

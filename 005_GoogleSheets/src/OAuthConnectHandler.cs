@@ -68,7 +68,7 @@ namespace GoogleSheets
 			x.ar("OAuthAccessToken", y.ad());
 			x.ar("OAuthRefreshToken", y.cc());
 			x.ar("ExpiresIn", "" + y.co());
-			x.le();
+			x.PushOutput();
 		}
 		public string GetDisplayName()
 		{

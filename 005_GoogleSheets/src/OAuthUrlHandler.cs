@@ -28,7 +28,7 @@ namespace GoogleSheets
 			// This overload returns the URL rather than completing a sign-in.
 			var url = OAuthFlowRunner.F(strtokenset, c, true);
 			c.ar("url", url);
-			c.le();
+			c.PushOutput();
 		}
 
 		public virtual void ApplyOptions(IRequestContext b, IOAuthSettings tokenset)

@@ -39,13 +39,13 @@ namespace GoogleSheets
             if (!ErrorContext.fY(a.HY("rows@next")))
             {
                 rowCount = pageSize + 1;
-                a.RunWithListener(this.CreateHandler(), a.lG(), this, null);
+                a.RunWithListener(this.CreateHandler(), a.GetInputItem(), this, null);
             }
             else
             {
                 // On a first request, a result shorter than one page is flushed here after the
                 // operation ends, and an empty result still writes the header.
-                a.RunWithListener(this.CreateHandler(), a.lG(), this, null);
+                a.RunWithListener(this.CreateHandler(), a.GetInputItem(), this, null);
                 FlushPage();
             }
         }
@@ -164,11 +164,11 @@ namespace GoogleSheets
         {
             // The request row is reset before each write so values from the previous row are not
             // carried over.
-            this.context.lM().HJ(null);
-            this.context.lM().He(true);
-            this.context.lM().HZ(a.Ha());
-            this.context.lM().bc(a.HY());
-            this.context.le();
+            this.context.GetOutputItem().HJ(null);
+            this.context.GetOutputItem().He(true);
+            this.context.GetOutputItem().HZ(a.Ha());
+            this.context.GetOutputItem().bc(a.HY());
+            this.context.PushOutput();
         }
     }
 }

@@ -117,7 +117,7 @@ namespace GoogleSheets {
 		}
 
 		public virtual void OnRowEnd(Item row) {
-			P.le();
+			P.PushOutput();
 			return;
 		}
 

@@ -76,7 +76,7 @@ namespace GoogleSheets {
 		}
 
 		public virtual void FlushRows(Item row) {
-			P.le();
+			P.PushOutput();
 			return;
 		}
 

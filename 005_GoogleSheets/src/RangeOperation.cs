@@ -202,7 +202,7 @@ namespace GoogleSheets {
     /// </summary>
     public void ProcessCellEntry(IRequestContext xml) {
       
-        Item xmlTag = xml.lM();
+        Item xmlTag = xml.GetOutputItem();
         string rowNum = xmlTag.Hr("gs:cell@row");
         string colNum = xmlTag.Hr("gs:cell@col");
       

@@ -51,7 +51,7 @@ namespace GoogleSheets {
 		/// rows.
 		/// </summary>
 		public virtual void AdvanceRow(Item row) {
-			P.le();
+			P.PushOutput();
 			return;
 		}
 	}

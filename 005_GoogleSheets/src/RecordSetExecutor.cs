@@ -23,7 +23,7 @@ namespace GoogleSheets
       public void Execute(IRequestContext a)
         {
             Item oTracker = ApiRequestFactory.K();
-            ErrorContext.az(a.lG(), oTracker, false);
+            ErrorContext.az(a.GetInputItem(), oTracker, false);
             oTracker.YT("FromRecordsAffected", "true");
             // Passing this as the listener makes the inner operation call AddRecord for each row.
             a.RunWithListener(this.innerOperation, oTracker, this);
@@ -50,8 +50,8 @@ namespace GoogleSheets
                 while (oL.MoveNext())
                 {
                     Item itr = oL.Current;
-                    ConnectionHelpers.CopyParameters(itr, a.lM());
-                    a.le();
+                    ConnectionHelpers.CopyParameters(itr, a.GetOutputItem());
+                    a.PushOutput();
                 }
             }
 
@@ -68,9 +68,9 @@ namespace GoogleSheets
 
       public static void WriteAffectedRows(IRequestContext context, int count)
         {
-            Item header = context.lM();
+            Item header = context.GetOutputItem();
             header.YT("@affectedrows", "" + count);
-            context.le();
+            context.PushOutput();
         }
 
         public string GetSourceName()

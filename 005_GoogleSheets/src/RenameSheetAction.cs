@@ -9,8 +9,8 @@ namespace GoogleSheets {
 	}
 		public void Execute(IRequestContext context) 	{ //main 
 			this.oEContext = context;
-			Item request = context.lo();
-			ErrorContext.az(context.lG(), request, false);
+			Item request = context.NewItem();
+			ErrorContext.az(context.GetInputItem(), request, false);
 
             // The sheet is looked up in the destination spreadsheet, because this is called after
             // a copy.

@@ -78,8 +78,8 @@ namespace GoogleSheets
             }
 
             // Get spreadsheet information
-            Item parameters = context.lo();
-            foreach (string key in context.lG().HP())
+            Item parameters = context.NewItem();
+            foreach (string key in context.GetInputItem().HP())
             {
                 parameters.YT(key, context.HY(key));
             }

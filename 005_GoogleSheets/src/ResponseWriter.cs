@@ -38,11 +38,11 @@ namespace GoogleSheets
 		{
 			if (this.writeResponse)
 			{
-				this.Request.lM().He(true);
+				this.Request.GetOutputItem().He(true);
 				// TrimIncompleteCharacter drops a trailing partial character left by the chunked
 				// appends.
 				this.Request.ar(ResponseKey, this.content.TrimIncompleteCharacter());
-				this.Request.le();
+				this.Request.PushOutput();
 			}
 		}
 

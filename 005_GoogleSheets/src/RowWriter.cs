@@ -54,13 +54,13 @@ namespace GoogleSheets
 					}
 					try
 					{
-						Item writer = this.context.lM();
+						Item writer = this.context.GetOutputItem();
 						unchecked
 						{
 							writer.He(true);
 							writer.HZ(this.columnMap);
 							writer.bc(this.values);
-							this.context.le();
+							this.context.PushOutput();
 						}
 					}
 					catch (ApiException ex)

@@ -39,7 +39,7 @@ namespace GoogleSheets {
 						string key=(string)keys.HQ();
 						P.ar(key,(string)schema.Properties().O(key));
 					}
-					P.le();
+					P.PushOutput();
 				}
 			} finally {
 				if(schemaEnumerator!=null) {

@@ -33,8 +33,8 @@ namespace GoogleSheets {
                 json.p("/json/requests[0]/updateSheetProperties/properties/gridProperties/rowCount", sColumnCount);
             }
 
-            Item ojDCxt = olEContext.lo();
-            ErrorContext.az(olEContext.lG(), ojDCxt, false);
+            Item ojDCxt = olEContext.NewItem();
+            ErrorContext.az(olEContext.GetInputItem(), ojDCxt, false);
             ojDCxt.YT("url", "https://sheets.googleapis.com/v4/spreadsheets/" + sSpreadsheetId + ":batchUpdate");
             ojDCxt.YT("postdata", json.ToString());
             ojDCxt.YT("requesttype", "post");
@@ -47,7 +47,7 @@ namespace GoogleSheets {
         /// and filling in the four inputs. Orientation is not set, so the swapped branch applies.
         /// </summary>
         public static void Dispatch(IRequestContext ctx, Item ojDcxt, string spreadsheetID, string sheetId, string columnCount, string rowCount) {
-            Item o = ctx.lo();
+            Item o = ctx.NewItem();
             ErrorContext.az(ojDcxt, o, false);
             o.YT("SpreadSheetId", spreadsheetID);
             o.YT("SheetId", sheetId);

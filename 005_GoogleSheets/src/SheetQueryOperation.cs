@@ -172,7 +172,7 @@ namespace GoogleSheets
 
         public void ProcessCellEntry(IRequestContext context)
         {
-            Item row = context.lM();
+            Item row = context.GetOutputItem();
             if (!ErrorContext.fY(row.Hr("")))
             {
                 row.YT("ggl:rowid", row.Hr(""));
@@ -189,7 +189,7 @@ namespace GoogleSheets
                 }
             }
 
-            context.le();
+            context.PushOutput();
         }
 
         private void QueryVisualizationApi(IRequestContext context, string visApiLink, string query, string token)

@@ -135,7 +135,7 @@ namespace GoogleSheets
 
     public virtual void SkipRow(Item row)
     {
-      P.le();
+      P.PushOutput();
     }
 
     //Serializer layer

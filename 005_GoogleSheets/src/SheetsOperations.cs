@@ -116,7 +116,7 @@ namespace GoogleSheets {
 		}
 
 		public override void ProcessRow(Item row) {
-			P.le();
+			P.PushOutput();
 		}
 	}
 
@@ -137,7 +137,7 @@ namespace GoogleSheets {
 		}
 
 		private void List(string spreadsheetId) {
-			Item request = P.lo();
+			Item request = P.NewItem();
 			ConnectionHelpers.CopyParameters(dbf, request);
 			request.YT("url", "https://sheets.googleapis.com/v4/spreadsheets/" + spreadsheetId + "?includeGridData=false" + (ErrorContext.fY(dbf.Hr("APIKey")) ? "" : "&key=" + dbf.Hr("APIKey")));
 			request.YT("requesttype", "GET");
@@ -155,7 +155,7 @@ namespace GoogleSheets {
 				P.ar("ColumnCount", SheetsHttp.Text(sheet, "properties", "gridProperties", "columnCount"));
 				P.ar("FrozenRowCount", SheetsHttp.Text(sheet, "properties", "gridProperties", "frozenRowCount"));
 				P.ar("FrozenColumnCount", SheetsHttp.Text(sheet, "properties", "gridProperties", "frozenColumnCount"));
-				P.le();
+				P.PushOutput();
 			}
 		}
 	}
@@ -170,7 +170,7 @@ namespace GoogleSheets {
 			ConnectionHandle connection = context.Hb("connection") as ConnectionHandle;
 			if (connection != null) connection.ClearMetadataCache();
 			context.ar("Success", "true");
-			context.le();
+			context.PushOutput();
 		}
 	}
 
@@ -205,7 +205,7 @@ namespace GoogleSheets {
 			script.Append("</mirorel:script>\n");
 			System.IO.File.WriteAllText(Environment.ExpandEnvironmentVariables(file), script.ToString());
 			context.ar("Result", "Success");
-			context.le();
+			context.PushOutput();
 		}
 
 		private static void Method(StringBuilder script, string method, string op) {

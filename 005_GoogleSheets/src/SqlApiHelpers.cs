@@ -2234,7 +2234,7 @@ namespace GoogleSheets
 			for (int i = 0; i < results.m(); i++)
 			{
 				Item result = results.K(i);
-				Item row = context.lo();
+				Item row = context.NewItem();
 				row.YT("ErrorMessage", result.Hr("ErrorMessage"));
 				row.YT("ErrorStatusCode", result.Hr("ErrorStatusCode"));
 				row.YT("ErrorDescription", result.Hr("ErrorDescription"));

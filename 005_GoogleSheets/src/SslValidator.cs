@@ -18,7 +18,7 @@ namespace GoogleSheets
         this.CollectSslInfo();
       }
       this.CollectErrors();
-      this.Config.le();
+      this.Config.PushOutput();
     }
 
     /// <summary> * This method updates the statistics maintained.

@@ -42,7 +42,7 @@ namespace GoogleSheets
             x.ar("OAuthAccessToken", y.ad());
             x.ar("OAuthRefreshToken", y.cc());
             x.ar("ExpiresIn", "" + y.co());
-            x.le();
+            x.PushOutput();
         }
     }
 }

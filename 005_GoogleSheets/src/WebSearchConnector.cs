@@ -17,7 +17,7 @@ namespace GoogleSheets
 				ErrorContext.OU(context, null);
 			}
 			agt = context;
-			HttpClientSettings settings = new HttpClientSettings(context.lG());
+			HttpClientSettings settings = new HttpClientSettings(context.GetInputItem());
 
 			//Get the referrer if any.
 			string referer = context.HY("referer");

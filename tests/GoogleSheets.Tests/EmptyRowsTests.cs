@@ -20,7 +20,7 @@ namespace GoogleSheets.Tests {
 			step.L(columns);
 			step.L(checker);
 			foreach (Item row in rows) {
-				ConnectionHelpers.CopyParameters(row, context.lM());
+				ConnectionHelpers.CopyParameters(row, context.GetOutputItem());
 				step.xV(context);
 			}
 			return context.GetRows().Length;

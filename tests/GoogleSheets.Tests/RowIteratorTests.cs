@@ -12,7 +12,7 @@ namespace GoogleSheets.Tests {
 				int count = int.Parse(context.HY("count"));
 				for (int i = 1; i <= count; i++) {
 					context.ar("n", i.ToString());
-					context.le();
+					context.PushOutput();
 				}
 				if (context.HY("fail") != null) throw new ApiException("500", "broken");
 			}

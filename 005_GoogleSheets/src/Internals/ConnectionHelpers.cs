@@ -21,7 +21,7 @@ namespace GoogleSheets {
 		}
 
 		public static void WriteColumnInfo(IRequestContext context, EvdeFen.Sql.ColumnInfo column) {
-			context.lM().HJ(null);
+			context.GetOutputItem().HJ(null);
 			context.ar("ColumnName", column.GetColumnName());
 			context.ar("TableName", column.GetTableName());
 			context.ar("Ordinal", column.GetOrdinal().ToString(CultureInfo.InvariantCulture));
@@ -31,7 +31,7 @@ namespace GoogleSheets {
 			context.ar("IsKey", column.GetIsKey() ? "true" : "false");
 			context.ar("IsReadOnly", column.GetIsReadonly() ? "true" : "false");
 			context.ar("Description", column.GetDescription());
-			context.le();
+			context.PushOutput();
 		}
 	}
 }

@@ -80,13 +80,13 @@ namespace GoogleSheets {
 		}
 
 		private void Row(XmlElement entry, string path) {
-			Item row = context.lM();
+			Item row = context.GetOutputItem();
 			Values(row, entry, path, entry.Name);
 			foreach (XmlNode child in entry.ChildNodes) if (child is XmlElement) row.YT("xml:repeatelementorder#", child.Name);
 			Descendants(row, entry, path);
 			rows++;
 			if (listener != null) listener.ProcessCellEntry(context);
-			else context.le();
+			else context.PushOutput();
 		}
 
 		private void Descendants(Item row, XmlElement parent, string path) {

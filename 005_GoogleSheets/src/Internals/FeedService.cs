@@ -34,7 +34,7 @@ namespace GoogleSheets {
 		protected internal IRequestContext Context { get { return agt; } set { agt = value; } }
 
 		/// <summary>Pushes the output values as a row (FinishRow; j in the group operations).</summary>
-		protected internal void FinishRow() { agt.le(); }
+		protected internal void FinishRow() { agt.PushOutput(); }
 		protected internal void j() { FinishRow(); }
 
 		private bool useSharedAuth;
@@ -173,7 +173,7 @@ namespace GoogleSheets {
 		public static void AddValue(this IRequestContext context, string name, string value) { context.ar(name, value); }
 		public static void Push(this IRequestContext context, string title, object details) { context.aG(title, details); }
 		public static void PushResult(this IRequestContext context, string title, object details) { context.aG(title, details); }
-		public static void Flush(this IRequestContext context) { context.le(); }
+		public static void Flush(this IRequestContext context) { context.PushOutput(); }
 		/// <summary>An object the context holds under a name (a service such as file.service).</summary>
 		public static object GetService(this IRequestContext context, string name) { return context.Hb(name); }
 	}

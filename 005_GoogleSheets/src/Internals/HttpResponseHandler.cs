@@ -39,7 +39,7 @@ namespace GoogleSheets {
 			// An operation that hands its request settings to the run (OpSettings: the paged and
 			// iterated reads) has them written into the request item this step reads.
 			RequestSettings shared = context.Hb("OpSettings") as RequestSettings;
-			if (shared != null && ErrorContext.fY(context.HY("url"))) OperationContext.WriteSettings(context.lG(), shared);
+			if (shared != null && ErrorContext.fY(context.HY("url"))) OperationContext.WriteSettings(context.GetInputItem(), shared);
 			for (int i = 0; i < steps.GetCount(); i++) steps.ItemAt(i).Initialize(context);
 			OutputWriter writer = CreateWriter();
 			if (writer.Request == null) writer.Initialize(context);
@@ -75,7 +75,7 @@ namespace GoogleSheets {
 
 		/// <summary>A row the reader made in the context's output row: the steps shape it, then it is pushed.</summary>
 		public void xV(IRequestContext context) {
-			Item row = context.lM();
+			Item row = context.GetOutputItem();
 			for (int i = 0; i < steps.GetCount(); i++) {
 				IValueWriter step = steps.ItemAt(i);
 				step.OnRow(row);
@@ -87,7 +87,7 @@ namespace GoogleSheets {
 					return;
 				}
 			}
-			context.le();
+			context.PushOutput();
 		}
 
 		internal static HttpWebResponse Send(IRequestContext context) {

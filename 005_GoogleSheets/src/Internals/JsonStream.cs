@@ -216,11 +216,11 @@ namespace GoogleSheets {
 		protected internal virtual void Flush() {
 			while (o.q()) {
 				m();
-				Item row = h.lM();
+				Item row = h.GetOutputItem();
 				row.He(true);
 				row.bc(o.F());
 				row.HZ(o.u());
-				if (t == null) h.le();
+				if (t == null) h.PushOutput();
 				else t.xV(h);
 			}
 		}

@@ -41,7 +41,7 @@ namespace GoogleSheets {
 
 		public virtual void Configure(IRequestContext context) {
 			P = context;
-			dbf = context.lG();
+			dbf = context.GetInputItem();
 			u = context.Hb("connection") as ConnectionHandle;
 			l = context.Hb("query") as SqlParser;
 			M = l != null && l.GetStatement() != null ? l.GetStatement().GetTableName() : dbf.Hr("table");
@@ -67,8 +67,8 @@ namespace GoogleSheets {
 		protected internal void F(IApiMethod step, Item request, RequestSettings settings) {
 			WriteSettings(request, settings);
 			foreach (Item row in P.RunForRows(step, request)) {
-				ConnectionHelpers.CopyParameters(row, P.lM());
-				P.le();
+				ConnectionHelpers.CopyParameters(row, P.GetOutputItem());
+				P.PushOutput();
 			}
 		}
 
@@ -97,7 +97,7 @@ namespace GoogleSheets {
 			private readonly IRowSource sink;
 			public RowForwarder(IRequestContext context, IRowSource sink) { this.context = context; this.sink = sink; }
 			public void ProcessRow(Item row) {
-				ConnectionHelpers.CopyParameters(row, context.lM());
+				ConnectionHelpers.CopyParameters(row, context.GetOutputItem());
 				sink.ProcessRow(row);
 			}
 		}
@@ -193,8 +193,8 @@ namespace GoogleSheets {
 		}
 
 		public void Execute(IRequestContext context) {
-			Item request = context.lo();
-			ConnectionHelpers.CopyParameters(context.lG(), request);
+			Item request = context.NewItem();
+			ConnectionHelpers.CopyParameters(context.GetInputItem(), request);
 			PrepareRequest(request);
 			string name = request.Hr("Operation");
 			IApiMethod operation = Resolve(name, request);
@@ -202,8 +202,8 @@ namespace GoogleSheets {
 				throw new ApiException("500", "The operation [" + name + "] is not supported.");
 			foreach (Item record in context.RunForRows(operation, request)) {
 				PrepareRecord(record);
-				ConnectionHelpers.CopyParameters(record, context.lM());
-				context.le();
+				ConnectionHelpers.CopyParameters(record, context.GetOutputItem());
+				context.PushOutput();
 			}
 		}
 

@@ -14,10 +14,10 @@ namespace GoogleSheets {
 		string aS(string name, int index);
 		int Ha(string name);
 		void ar(string name, string value);
-		void le();
-		Item lG();
-		Item lM();
-		Item lo();
+		void PushOutput();
+		Item GetInputItem();
+		Item GetOutputItem();
+		Item NewItem();
 		void aG(string title, object details);
 		object Hb(string name);
 		void ae(string name, object value);

@@ -40,7 +40,7 @@ namespace GoogleSheets {
 		protected internal void LoadOpSettings(IRequestContext request) {
 			if (Request == null) Request = request;
 			RequestSettings settings = new RequestSettings();
-			settings.LoadSettings(request.lG());
+			settings.LoadSettings(request.GetInputItem());
 			RepeatElements.AddRange(settings.GetRepeatElements());
 			SubRepeatElements.AddRange(settings.GetSubRepeatElements());
 			Copy(settings.GetElementPaths(), ElementMap);

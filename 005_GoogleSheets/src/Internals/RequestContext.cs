@@ -31,15 +31,15 @@ namespace GoogleSheets {
 		/// <summary>How many values an input has.</summary>
 		public int Ha(string name) { return input.HG(name); }
 		public void ar(string name, string value) { current.YT(name, value); }
-		public Item lG() { return input; }
-		public Item lM() { return current; }
-		public Item lo() { return new Item(); }
+		public Item GetInputItem() { return input; }
+		public Item GetOutputItem() { return current; }
+		public Item NewItem() { return new Item(); }
 		public object Hb(string name) { return objects[name]; }
 		public void ae(string name, object value) { objects[name] = value; }
 		public void aG(string title, object details) { log.Add(new KeyValuePair<string, object>(title, details)); }
 
 		/// <summary>Pushes the output row: a listener that takes rows gets it, otherwise it is kept.</summary>
-		public void le() {
+		public void PushOutput() {
 			Item row = current;
 			current = new Item();
 			IRowSource sink = listener as IRowSource;

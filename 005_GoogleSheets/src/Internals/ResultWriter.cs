@@ -64,9 +64,9 @@ namespace GoogleSheets {
 
 		/// <summary>A row the stream made in the context's output row.</summary>
 		public void xV(IRequestContext c) {
-			rows.Add(c.lM());
+			rows.Add(c.GetOutputItem());
 			if (pager != null) pager.AdvancePage(c);
-			else c.le();
+			else c.PushOutput();
 		}
 
 		private void Open(ObjectMap map) {

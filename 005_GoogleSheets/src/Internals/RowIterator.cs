@@ -37,8 +37,8 @@ namespace GoogleSheets {
 		}
 
 		public void bP(IRequestContext context) {
-			ConnectionHelpers.CopyParameters(row, context.lM());
-			context.le();
+			ConnectionHelpers.CopyParameters(row, context.GetOutputItem());
+			context.PushOutput();
 		}
 
 		private void Start() {

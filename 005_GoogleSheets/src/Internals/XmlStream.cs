@@ -225,11 +225,11 @@ namespace GoogleSheets {
 			ObjectMap names;
 			while (j.Take(out values, out names)) {
 				rows++;
-				Item row = h.lM();
+				Item row = h.GetOutputItem();
 				row.He(true);
 				row.bc(values);
 				row.HZ(names);
-				if (listener == null) h.le();
+				if (listener == null) h.PushOutput();
 				else listener.xV(h);
 			}
 		}
