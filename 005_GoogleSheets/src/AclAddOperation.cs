@@ -88,7 +88,7 @@ namespace GoogleSheets
 				l.ar("type", xpath.GetValue("/entry/gAcl:scope", "type"));
 				
 				l.ar("success", "True");
-				l.aG(scope + " added success", null);
+				l.Log(scope + " added success", null);
 			}
 		}
 

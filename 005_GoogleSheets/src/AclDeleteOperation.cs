@@ -42,7 +42,7 @@ namespace GoogleSheets
 				acl = SendRequestWithVersion(GoogleServiceBase.DeleteAction, null, s, uri, "3.0");
 				// Success is recorded only if the DELETE returned without throwing.
 				l.ar("success", "true");
-				l.aG("Delete " + titleValue, null);
+				l.Log("Delete " + titleValue, null);
 			}
 			catch (ApiException ex)
 			{

@@ -72,7 +72,7 @@ namespace GoogleSheets
 				l.ar("role", xpath.GetValue(nodePath + "[" + i + "]" + "/gAcl:role", "value"));
 				l.ar("scope", xpath.GetValue(nodePath + "[" + i + "]" + "/gAcl:scope", "value"));
 				l.ar("type", xpath.GetValue(nodePath + "[" + i + "]" + "/gAcl:scope", "type"));
-				l.aG("Item #" + i, null);
+				l.Log("Item #" + i, null);
 			}
 		}
 

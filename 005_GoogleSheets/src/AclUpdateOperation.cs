@@ -124,7 +124,7 @@ namespace GoogleSheets
 				l.ar("type", xpath.GetValue("/entry/gAcl:scope", "type"));
 				
 				l.ar("success", "True");
-				l.aG(scope + " updated success", null);
+				l.Log(scope + " updated success", null);
 			}
 		}
 

@@ -58,7 +58,7 @@ if(response.StartsWith("<?xml")){
 	// The edit link of the new row is returned so the row can be updated or deleted later.
 	context.ar("rowlink", query.GetValue("/entry/link[@rel='edit']","href"));
 	context.ar("success", "true");
-	context.aG("Row added.", null);
+	context.Log("Row added.", null);
 }
 else throw new ParameterMissingException(response);
 }

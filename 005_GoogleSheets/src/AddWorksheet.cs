@@ -53,7 +53,7 @@ if(response.StartsWith("<?xml")){
 	RssDataQuery query = null;
 	query = new RssDataQuery( context, response);
 	context.ar("success", "true");
-	context.aG("Worksheet added.", null);
+	context.Log("Worksheet added.", null);
 }
 else throw new ParameterMissingException(response);
 }

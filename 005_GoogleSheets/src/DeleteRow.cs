@@ -42,7 +42,7 @@ if(!ErrorContext.fY(response))
 throw new ParameterMissingException(response);
 else{
 context.ar("success", "true");
-context.aG("Row deleted.", null);
+context.Log("Row deleted.", null);
 
 }
 

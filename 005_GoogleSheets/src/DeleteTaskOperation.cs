@@ -62,7 +62,7 @@ namespace GoogleSheets
             // Set the output parameters on the table.
             context.ar("success", ErrorContext.fx(this.ResponseText.Equals("HTTP/1.1 204 No Content")));
             
-            context.aG("Delete Task " + taskId, (Hashtable) null);
+            context.Log("Delete Task " + taskId, (Hashtable) null);
         }
         
         public string GetDescription()

@@ -64,7 +64,7 @@ if(!ErrorContext.fY(response))
 throw new ParameterMissingException(response);
 else{
 context.ar("success", "true");
-context.aG("Worksheet deleted.", null);
+context.Log("Worksheet deleted.", null);
 
 }
 

@@ -105,7 +105,7 @@ namespace GoogleSheets
 			l.ar("rss:link", xpath.GetValue(parent + "/link[@rel='alternate']", "href"));
 			
 			l.ar("success", "true");
-			l.aG("Document created", null);
+			l.Log("Document created", null);
 		}
 
 		public string GetDescription()

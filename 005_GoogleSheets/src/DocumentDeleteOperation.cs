@@ -80,7 +80,7 @@ namespace GoogleSheets
 			l.ar("name", name  ??  "");
 			l.ar("id", id  ??  "");
 			l.ar("success", "true");
-			l.aG("Document deleted", null);
+			l.Log("Document deleted", null);
 		}
 
 		public string GetDescription()

@@ -176,7 +176,7 @@ namespace GoogleSheets
 			l.ar("format", l.HY("format"));
 			l.ar("localfile", l.HY("localfile"));
 			l.ar("success", "true");
-			l.aG("Document exported", null);
+			l.Log("Document exported", null);
 		}
 
 		public string GetDescription()

@@ -48,7 +48,7 @@ namespace GoogleSheets
 			{
 				throw new ParameterMissingException(this.ResponseText);
 			}
-			context.aG("Entry deleted", null);
+			context.Log("Entry deleted", null);
 		}
 
 		public string GetInfo()

@@ -449,7 +449,7 @@ namespace GoogleSheets
                         // The row label restarts per route, so with alternatives two rows can
                         // share a label such as "Leg1 Step1"; the Id is the value that tells them
                         // apart.
-                        currentOperationState.aG("Leg" + k + " Step" + step, null);
+                        currentOperationState.Log("Leg" + k + " Step" + step, null);
                     }
                 }
             }
@@ -661,7 +661,7 @@ namespace GoogleSheets
 			
                   // The row label is built from the two addresses, so repeated addresses in the
                   // input give repeated labels.
-                  currentOperationState.aG("Distance of " + origin_address + " to " + destination_address, null); 
+                  currentOperationState.Log("Distance of " + origin_address + " to " + destination_address, null); 
               }
             }
         }

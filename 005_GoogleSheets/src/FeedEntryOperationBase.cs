@@ -54,7 +54,7 @@ namespace GoogleSheets
 					string path = (string)paths.I(i);
 					this.WriteEntryField(context, path, null, null);
 				}
-				context.aG(title, description);
+				context.Log(title, description);
 			}
 			else
 			{
@@ -97,7 +97,7 @@ namespace GoogleSheets
 								context.ar("feed_" + key + "#", (string)values.s(j));
 							}
 						}
-						context.aG(string.Concat(title, " ", entryCount), description);
+						context.Log(string.Concat(title, " ", entryCount), description);
 					}
 					else
 					{

@@ -66,7 +66,7 @@ namespace GoogleSheets
             }
          }
 
-         context.aG("Get List " + title, null);
+         context.Log("Get List " + title, null);
       }
 
       public String Describe()

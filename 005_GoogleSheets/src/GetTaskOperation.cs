@@ -85,7 +85,7 @@ namespace GoogleSheets
               }
             }
             
-            context.aG("Get Task " + title, (Hashtable) null);
+            context.Log("Get Task " + title, (Hashtable) null);
         }
         
         public string GetDescription()

@@ -132,7 +132,7 @@ namespace GoogleSheets
 				context.ar("nextpagetoken", nextPageToken);
 				// Closes the row for this person after all of its columns have been added. Every
 				// column added above belongs to this row.
-				context.aG("People " + item, null);
+				context.Log("People " + item, null);
 				// Returns from the person node to the items array before the next index is
 				// selected.
 				this.h.J("..");

@@ -210,7 +210,7 @@ namespace GoogleSheets
               // for the next page.
               p.ar("nextpagetoken", ytokenout);
               //store the data in the result set
-              p.aG("Activity " + i, null);
+              p.Log("Activity " + i, null);
               // Steps back up from "./[i]" so that the next pass can address "./[i+1]" from the
               // array level.
               this.h.J("..");
@@ -454,7 +454,7 @@ namespace GoogleSheets
               }
               // The same token is repeated on every comment row.
               p.ar("nextpagetoken", ytokenout);
-              p.aG("Comment " + i, null);
+              p.Log("Comment " + i, null);
               // Steps back up to the array level so that the next comment index resolves
               // correctly.
               this.h.J("..");
@@ -627,7 +627,7 @@ namespace GoogleSheets
             }
 
             //store the data in the result set
-            p.aG("Get person " + userId, null);
+            p.Log("Get person " + userId, null);
       }
 
       /// <summary>

@@ -63,7 +63,7 @@ namespace GoogleSheets
          
          // The label uses the input title, not the one returned, so it reads "Insert List " plus
          // the title the caller passed.
-         context.aG("Insert List " + title, null);
+         context.Log("Insert List " + title, null);
       }
 
       public String Describe()

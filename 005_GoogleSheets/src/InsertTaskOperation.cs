@@ -138,7 +138,7 @@ namespace GoogleSheets
               context.ar(this.JsonReader.g(index), value);
             }
             
-            context.aG("Insert List " + title, (Hashtable) null);
+            context.Log("Insert List " + title, (Hashtable) null);
         }
         
         public string GetDescription()

@@ -12,7 +12,7 @@ namespace GoogleSheets {
 		public override void Send() {
 			// Default page size here is 1000, unlike 500 in the paged base.
 			iteratorPageSize=ErrorContext.YD(dbf.Hr("PageSize"),1000);
-			StateStore store=(StateStore)(object)P.Hb("StateStore");
+			StateStore store=(StateStore)(object)P.GetObject("StateStore");
 			iterator=(IteratorState)(object)store.ar("ITERATOR");
 			// Returns early when an iterator exists and a rows@next value is also set.
 			if(!(iterator==null||!ErrorContext.fY(P.HY("rows@next")))) {
@@ -26,7 +26,7 @@ namespace GoogleSheets {
 					processor=((OperationContext)this).L;
 				}
 				iterator=new IteratorState();
-				P.ae("OpSettings",((OperationContext)this).s);
+				P.SetObject("OpSettings",((OperationContext)this).s);
 				iterator.A=P.RunAsIterator(processor,dbf);
 				int timeout=ErrorContext.YD(P.HY("Timeout"),300);
 				// Timeout is never below 300, e.g. 120 becomes 300 and 600 stays 600.

@@ -43,7 +43,7 @@ namespace GoogleSheets {
           xml.ar("feedlink", hashUt.GetValue(entryPath + "[" + index + "]/content", "src"));
           xml.ar("name", title);
           xml.ar("updated", hashUt.GetValue(entryPath + "[" + index + "]/updated", null));
-          xml.aG("Google spreadsheet " + title, null);
+          xml.Log("Google spreadsheet " + title, null);
         }
         // The query path is reset before the next absolute lookup.
         hashUt.SetCurrentPath("//");

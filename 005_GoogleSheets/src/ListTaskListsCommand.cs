@@ -76,7 +76,7 @@ namespace GoogleSheets
             // from any row.
             context.ar("nextpagetoken", nextPageToken);
             // The label is "List " plus the 1-based index, for example "List 2".
-            context.aG("List " + i, null);
+            context.Log("List " + i, null);
             this.JsonReader.J("/json/items/[" + i + "]");
          }
       }

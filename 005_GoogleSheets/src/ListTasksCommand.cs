@@ -124,7 +124,7 @@ namespace GoogleSheets
             context.ar("nextpagetoken", nextPageToken);
             // The row label is "Task " plus the 1-based index, so the third item is labelled "Task
             // 3".
-            context.aG("Task " + i, null);
+            context.Log("Task " + i, null);
             this.JsonReader.J("/json/items/[" + i + "]");
          }
       }

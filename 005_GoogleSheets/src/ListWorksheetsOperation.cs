@@ -81,7 +81,7 @@ namespace GoogleSheets {
           xml.ar("visapilink", hashUt.GetValue(entryPath + "[" + index + "]/link[@rel='http://schemas.google.com/visualization/2008#visualizationApi']", "href"));
           xml.ar("editlink", hashUt.GetValue(entryPath + "[" + index + "]/link[@rel='edit']", "href"));
 
-          xml.aG("Google worksheet #" + index, sheetName);
+          xml.Log("Google worksheet #" + index, sheetName);
         }
         hashUt.SetCurrentPath("//");
 

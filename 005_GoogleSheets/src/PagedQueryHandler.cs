@@ -20,8 +20,8 @@ namespace GoogleSheets
 
         public void Execute(IRequestContext a)
         {
-            var q = (SqlParser)a.Hb("query");
-            var conn = (ConnectionHandle)a.Hb("connection");
+            var q = (SqlParser)a.GetObject("query");
+            var conn = (ConnectionHandle)a.GetObject("connection");
 
             // Without a parsed query, the table name comes from the TableName setting.
             this.tableName = q == null ? a.HY("TableName") : q.GetStatement().GetTableName();

@@ -26,7 +26,7 @@ namespace GoogleSheets {
 			N="/";
 			J="get";
 			nextPageToken=dbf.Hr("rows@next");
-			pageProvider=(PageProvider)(object)context.Hb("PageProvider");
+			pageProvider=(PageProvider)(object)context.GetObject("PageProvider");
 			// Page size defaults to 500 when unset or unparsable.
 			defaultPageSize=pageSize=ErrorContext.YD(dbf.Hr("PageSize"),500);
 			// Client paging needs both the connection setting and subclass support.

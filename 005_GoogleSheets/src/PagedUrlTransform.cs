@@ -51,7 +51,7 @@ namespace GoogleSheets
                 {
                     urlstr = text + str + this.keyValue;
                 }
-                PageProvider pk = (PageProvider)a.Hb("pageprovider");
+                PageProvider pk = (PageProvider)a.GetObject("pageprovider");
                 pk.aT(urlstr);
             }
         }

@@ -188,7 +188,7 @@ namespace GoogleSheets {
           object cellValue = CellRegistry.O(colName);
           xml.ar(ColumnIndexToLetters(j - 1), (cellValue == null) ? "" : cellValue.ToString());
         }
-        xml.aG("row: " + i, null);
+        xml.Log("row: " + i, null);
       }
     }
 

@@ -119,7 +119,7 @@ namespace GoogleSheets
             {
                 RssDataQuery result = new RssDataQuery(context, response);
                 context.ar("success", "true");
-                context.aG("Worksheet renamed.", null);
+                context.Log("Worksheet renamed.", null);
             }
             else
             {

@@ -279,9 +279,9 @@ namespace GoogleSheets {
 			else if (ConnectorConfiguration.fallbackOperations != null && ConnectorConfiguration.fallbackOperations.ContainsKey(key)) type = ConnectorConfiguration.fallbackOperations.m(key);
 			if (type == null) throw new ApiException("", "The operation [" + key + "] does not exist.");
 			RequestContext context = new RequestContext(input);
-			context.ae("connection", connection);
-			if (query != null) context.ae("query", query);
-			context.ae("StateStore", store);
+			context.SetObject("connection", connection);
+			if (query != null) context.SetObject("query", query);
+			context.SetObject("StateStore", store);
 			((IApiMethod)Activator.CreateInstance(type)).Execute(context);
 			return context.GetRows();
 		}

@@ -167,7 +167,7 @@ namespace GoogleSheets {
 	/// </summary>
 	internal class ClearMetadataCacheOperation : IApiMethod {
 		public void Execute(IRequestContext context) {
-			ConnectionHandle connection = context.Hb("connection") as ConnectionHandle;
+			ConnectionHandle connection = context.GetObject("connection") as ConnectionHandle;
 			if (connection != null) connection.ClearMetadataCache();
 			context.ar("Success", "true");
 			context.PushOutput();

@@ -1192,7 +1192,7 @@ namespace GoogleSheets
 		}
 		public static ColumnInfo[] ListColumnsFromContext(IRequestContext context, string catalog, string schema, string table)
 		{
-			ColumnInfo[] result = SqlApiHelpers.GetColumnInfos((ConnectionHandle)context.Hb("connection"), catalog, schema, table);
+			ColumnInfo[] result = SqlApiHelpers.GetColumnInfos((ConnectionHandle)context.GetObject("connection"), catalog, schema, table);
 			return result;
 		}
 		public static ColumnInfo[] ListColumnsForConnection(IDataConnection connection, string table)
@@ -1231,7 +1231,7 @@ namespace GoogleSheets
 		}
 		public static ColumnSet GetColumnSetFromContext(IRequestContext context, string catalog, string schema, string table)
 		{
-			ColumnSet result = SqlApiHelpers.CreateColumnSet((ConnectionHandle)context.Hb("connection"), catalog, schema, table);
+			ColumnSet result = SqlApiHelpers.CreateColumnSet((ConnectionHandle)context.GetObject("connection"), catalog, schema, table);
 			return result;
 		}
 		public static ColumnSet GetColumnSetForConnection(IDataConnection connection, string table)
@@ -1246,7 +1246,7 @@ namespace GoogleSheets
 		}
 		public static TableInfo GetTableInfo(IRequestContext context, string table, bool includeViews)
 		{
-			TableInfo result = SqlApiHelpers.ListTableInfo((IDataConnection)context.Hb("connection"), null, null, table, includeViews, false);
+			TableInfo result = SqlApiHelpers.ListTableInfo((IDataConnection)context.GetObject("connection"), null, null, table, includeViews, false);
 			return result;
 		}
 		public static TableInfo ListTableInfo(IDataConnection connection, string catalog, string schema, string table, bool includeViews, bool skipReset)
@@ -2103,7 +2103,7 @@ namespace GoogleSheets
 		}
 		public static void ReleaseConnectionEntries(IRequestContext context, KeyIndexMap<string, Item> entries, object syncRoot, bool notify)
 		{
-			IDataConnection dataConnection = (IDataConnection)context.Hb("connection");
+			IDataConnection dataConnection = (IDataConnection)context.GetObject("connection");
 			string text = dataConnection.GetConnectionProperty("_userconnection");
 			Monitor.Enter(syncRoot);
 			try

@@ -30,7 +30,7 @@ namespace GoogleSheets
         this.CollectSslInfo();
       }
       this.CollectErrors();
-      this.Config.aG(name, value);
+      this.Config.Log(name, value);
     }
 
     /// <summary> * Call this method at the beginning of a connection to update the block with details of the

@@ -8,7 +8,7 @@ namespace GoogleSheets
         {
             this.tableName = a.HY("transform:tableName");
             // Column aliases are read once per request from the connection.
-            this.tableInfo = SqlApiHelpers.GetColumnSetForConnection((IDataConnection)(ConnectionHandle)a.Hb("connection"), this.tableName);
+            this.tableInfo = SqlApiHelpers.GetColumnSetForConnection((IDataConnection)(ConnectionHandle)a.GetObject("connection"), this.tableName);
         }
 
         public override void ProcessRow(Item a)

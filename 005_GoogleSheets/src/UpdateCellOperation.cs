@@ -100,7 +100,7 @@ namespace GoogleSheets
             if (response.StartsWith("<?xml"))
             {
                 context.ar("success", "true");
-                context.aG("Cell value at row " + row + ", column " + column + " changed to: " + value, null);
+                context.Log("Cell value at row " + row + ", column " + column + " changed to: " + value, null);
             }
             else
             {

@@ -155,7 +155,7 @@ namespace GoogleSheets
                         context.ar("row", result.ResolveValue("/feed/entry[" + entry + "]/gs:cell", "row", null));
                         context.ar("col", result.ResolveValue("/feed/entry[" + entry + "]/gs:cell", "col", null));
 
-                        context.aG("Update " + result.GetValue("/feed/entry[" + entry + "]/batch:id", null), null);
+                        context.Log("Update " + result.GetValue("/feed/entry[" + entry + "]/batch:id", null), null);
 
                         if (StringHelper.EqualsIgnoreCase(title, "error"))
                         {

@@ -245,7 +245,7 @@ namespace GoogleSheets
                 // Set the success output.
                 context.ar("success", "true");
                 
-                context.aG("Row updated.", (Hashtable)null);
+                context.Log("Row updated.", (Hashtable)null);
             }
             else
             {

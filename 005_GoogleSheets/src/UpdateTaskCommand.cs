@@ -98,7 +98,7 @@ namespace GoogleSheets
 
          // The label is "Update Task " plus the title returned, or just "Update Task " when the
          // response has no title field.
-         context.aG("Update Task " + title, null);
+         context.Log("Update Task " + title, null);
       }
 
       public String Describe()

@@ -75,7 +75,7 @@ namespace GoogleSheets
             }
          }
          
-         context.aG("Update List " + title, null);
+         context.Log("Update List " + title, null);
       }
 
       public String Describe()

@@ -113,7 +113,7 @@ namespace GoogleSheets
 					context.ar("moreresultsurl", moreResultsUrl);
 					// The result URL doubles as the feed item's guid.
 					context.ar("rss:guid", resultUrl);
-					context.aG("SearchWeb result " + (1 + i),
+					context.Log("SearchWeb result " + (1 + i),
 						titleNoFormatting);
 				}
 			}

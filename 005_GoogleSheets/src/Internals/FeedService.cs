@@ -53,9 +53,9 @@ namespace GoogleSheets {
 		protected internal string GetAuthToken(IRequestContext context, string service) {
 			string token = context.HY("authtoken");
 			string key = "authtoken:" + service;
-			if (ErrorContext.fY(token) && (useSharedAuth || ErrorContext.Ys(context.HY("shareauthtoken"), false))) token = context.Hb(key) as string;
+			if (ErrorContext.fY(token) && (useSharedAuth || ErrorContext.Ys(context.HY("shareauthtoken"), false))) token = context.GetObject(key) as string;
 			if (ErrorContext.fY(token)) throw new ParameterMissingException("The authtoken must be specified.");
-			if (useSharedAuth || ErrorContext.Ys(context.HY("shareauthtoken"), false)) context.ae(key, token);
+			if (useSharedAuth || ErrorContext.Ys(context.HY("shareauthtoken"), false)) context.SetObject(key, token);
 			return token;
 		}
 
@@ -155,7 +155,7 @@ namespace GoogleSheets {
 		}
 
 		/// <summary>Keeps a result under a title (the operation's log; I is its other name).</summary>
-		protected internal void Publish(string title, object details) { agt.aG(title, details); }
+		protected internal void Publish(string title, object details) { agt.Log(title, details); }
 		protected internal void I(string title, object details) { Publish(title, details); }
 
 		/// <summary>A feed date (RFC 3339) as the sortable local form; text that does not read stays as it is.</summary>
@@ -171,11 +171,11 @@ namespace GoogleSheets {
 		public static string GetInput(this IRequestContext context, string name) { return context.HY(name); }
 		public static void SetOutput(this IRequestContext context, string name, string value) { context.ar(name, value); }
 		public static void AddValue(this IRequestContext context, string name, string value) { context.ar(name, value); }
-		public static void Push(this IRequestContext context, string title, object details) { context.aG(title, details); }
-		public static void PushResult(this IRequestContext context, string title, object details) { context.aG(title, details); }
+		public static void Push(this IRequestContext context, string title, object details) { context.Log(title, details); }
+		public static void PushResult(this IRequestContext context, string title, object details) { context.Log(title, details); }
 		public static void Flush(this IRequestContext context) { context.PushOutput(); }
 		/// <summary>An object the context holds under a name (a service such as file.service).</summary>
-		public static object GetService(this IRequestContext context, string name) { return context.Hb(name); }
+		public static object GetService(this IRequestContext context, string name) { return context.GetObject(name); }
 	}
 
 	/// <summary>The file service an upload reads a local file's name through.</summary>

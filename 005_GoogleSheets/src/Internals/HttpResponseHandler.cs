@@ -38,7 +38,7 @@ namespace GoogleSheets {
 			Request = context;
 			// An operation that hands its request settings to the run (OpSettings: the paged and
 			// iterated reads) has them written into the request item this step reads.
-			RequestSettings shared = context.Hb("OpSettings") as RequestSettings;
+			RequestSettings shared = context.GetObject("OpSettings") as RequestSettings;
 			if (shared != null && ErrorContext.fY(context.HY("url"))) OperationContext.WriteSettings(context.GetInputItem(), shared);
 			for (int i = 0; i < steps.GetCount(); i++) steps.ItemAt(i).Initialize(context);
 			OutputWriter writer = CreateWriter();

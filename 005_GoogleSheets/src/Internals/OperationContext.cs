@@ -42,8 +42,8 @@ namespace GoogleSheets {
 		public virtual void Configure(IRequestContext context) {
 			P = context;
 			dbf = context.GetInputItem();
-			u = context.Hb("connection") as ConnectionHandle;
-			l = context.Hb("query") as SqlParser;
+			u = context.GetObject("connection") as ConnectionHandle;
+			l = context.GetObject("query") as SqlParser;
 			M = l != null && l.GetStatement() != null ? l.GetStatement().GetTableName() : dbf.Hr("table");
 			s = new RequestSettings();
 			InitializeHandlers();
@@ -238,7 +238,7 @@ namespace GoogleSheets {
 	/// <summary>The event of a connection whose entries were let go: the run's log takes its id.</summary>
 	internal class ConnectionIdEvent : IApiMethod {
 		public void Execute(IRequestContext context) {
-			context.aG("connectionid", context.HY("connectionid"));
+			context.Log("connectionid", context.HY("connectionid"));
 		}
 	}
 

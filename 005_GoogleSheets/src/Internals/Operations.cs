@@ -18,9 +18,9 @@ namespace GoogleSheets {
 		Item GetInputItem();
 		Item GetOutputItem();
 		Item NewItem();
-		void aG(string title, object details);
-		object Hb(string name);
-		void ae(string name, object value);
+		void Log(string title, object details);
+		object GetObject(string name);
+		void SetObject(string name, object value);
 		void RunWithListener(IApiMethod operation, Item item, object listener);
 		void RunWithListener(IApiMethod operation, Item item, object listener, object options);
 		Item[] RunForRows(IApiMethod operation, Item item);

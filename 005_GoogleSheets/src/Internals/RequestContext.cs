@@ -34,9 +34,9 @@ namespace GoogleSheets {
 		public Item GetInputItem() { return input; }
 		public Item GetOutputItem() { return current; }
 		public Item NewItem() { return new Item(); }
-		public object Hb(string name) { return objects[name]; }
-		public void ae(string name, object value) { objects[name] = value; }
-		public void aG(string title, object details) { log.Add(new KeyValuePair<string, object>(title, details)); }
+		public object GetObject(string name) { return objects[name]; }
+		public void SetObject(string name, object value) { objects[name] = value; }
+		public void Log(string title, object details) { log.Add(new KeyValuePair<string, object>(title, details)); }
 
 		/// <summary>Pushes the output row: a listener that takes rows gets it, otherwise it is kept.</summary>
 		public void PushOutput() {
