@@ -34,11 +34,11 @@ namespace GoogleSheets
 			// costs an authentication step.
 			s = GetAuthToken(l, DocsServiceBase.DocumentKindTerm);
 			uri = DocsServiceBase.DefaultFeedUrl;
-			id = l.HY("id");
-			scope = l.HY("scope");
-			type = l.HY("type");
-			role = l.HY("role");
-			sendemails = ErrorContext.Ys(l.HY("sendemails"), true);
+			id = l.GetInput("id");
+			scope = l.GetInput("scope");
+			type = l.GetInput("type");
+			role = l.GetInput("role");
+			sendemails = ErrorContext.Ys(l.GetInput("sendemails"), true);
 			if( (ErrorContext.fY(id))  ||  (ErrorContext.fY(scope)) )
 				throw ApiErrorFactory.Create("DocsACLAddException", "The Id and scope must be specified.");
 			

@@ -24,7 +24,7 @@ namespace GoogleSheets
 			}
 			agt = l;
 			s = GetAuthToken(l, DocsServiceBase.DocumentKindTerm);
-			aclid = l.HY("aclid");
+			aclid = l.GetInput("aclid");
 			if(ErrorContext.fY(aclid))
 				throw ApiErrorFactory.Create("DocsACLDeleteException", "The ACL Id must be specified.");
 				

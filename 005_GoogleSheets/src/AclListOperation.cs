@@ -29,7 +29,7 @@ namespace GoogleSheets
 			agt = l;
 			s = GetAuthToken(l, DocsServiceBase.DocumentKindTerm);
 			uri = DocsServiceBase.DefaultFeedUrl;
-			id = l.HY("id");
+			id = l.GetInput("id");
 			if(ErrorContext.fY(id))
 				throw ApiErrorFactory.Create("DocsACLListException", "The Id must be specified.");
 			

@@ -33,7 +33,7 @@ namespace GoogleSheets
 			}
 			agt = l;
 			s = GetAuthToken(l, DocsServiceBase.DocumentKindTerm);
-			aclid = l.HY("aclid");
+			aclid = l.GetInput("aclid");
 			if(ErrorContext.fY(aclid))
 				throw ApiErrorFactory.Create("DocsACLUpdateException", "The ACL Id must be specified.");
 				
@@ -87,8 +87,8 @@ namespace GoogleSheets
 			
 			// Without a role input the existing role is kept, so the PUT rewrites the entry with
 			// the same role.
-			if(!ErrorContext.fY(l.HY("role")))
-				role = l.HY("role");
+			if(!ErrorContext.fY(l.GetInput("role")))
+				role = l.GetInput("role");
 				
 			scopeType = BuildAclEntryXml(role.ToLower(), scope, type.ToLower());	
 			

@@ -9,11 +9,11 @@ if(ErrorContext.s()) ErrorContext.OU( context, null);
 Config =context;
 string authToken = base.GetAuthToken(context, ServiceName);
 string feedUrl = "";
-string id = context.HY("id");
-string name = context.HY("name");
-string sheetName = context.HY("sheetname");
-string listFeed = context.HY("listfeed");
-string feedLink = context.HY("feedlink");
+string id = context.GetInput("id");
+string name = context.GetInput("name");
+string sheetName = context.GetInput("sheetname");
+string listFeed = context.GetInput("listfeed");
+string feedLink = context.GetInput("feedlink");
 	
 // Target precedence: an explicit listfeed first, then a worksheet id, then a lookup by name or
 // feedlink together with sheetname.
@@ -38,11 +38,11 @@ for(int index = 0;index<mapNames.Length;index++) {
 
 	// The value of each map:* input names a column, lowercased to match list feed element names;
 	// "_id" is mapped to "id".
-	string column = context.HY(mapNames[index]).ToLower();
+	string column = context.GetInput(mapNames[index]).ToLower();
 	if(column.Equals("_id")) { column = "id";}
 	// Dropping the "map:" prefix (four characters) gives the name of the input that holds the
 	// value for that column.
-	string value = context.HY(mapNames[index].Substring(4));
+	string value = context.GetInput(mapNames[index].Substring(4));
 	if ( ! ErrorContext.fY(value)) allEmpty = false;	
 values.p(column, value);
 }

@@ -23,46 +23,46 @@ namespace GoogleSheets {
 
          ErrorContext.az(olEContext.GetInputItem(), ojDcxt, false);
 
-         string sTitle = olEContext.HY("title");
+         string sTitle = olEContext.GetInput("title");
          // The three flags always end up as "true" or "false", so these pairs are always emitted,
          // while the optional numeric ones are left out when blank.
-         string sHideGridlines = ErrorContext.Ys(olEContext.HY("hideGridlines"), false) ? "true" : "false";
-         string sRDirection = ErrorContext.Ys(olEContext.HY("rightToLeft"), false) ? "true" : "false";
-         string sHidden = ErrorContext.Ys(olEContext.HY("hidden"), false) ? "true" : "false";
+         string sHideGridlines = ErrorContext.Ys(olEContext.GetInput("hideGridlines"), false) ? "true" : "false";
+         string sRDirection = ErrorContext.Ys(olEContext.GetInput("rightToLeft"), false) ? "true" : "false";
+         string sHidden = ErrorContext.Ys(olEContext.GetInput("hidden"), false) ? "true" : "false";
 
-         string sSpreadsheetId = olEContext.HY("spreadsheetid"); 
+         string sSpreadsheetId = olEContext.GetInput("spreadsheetid"); 
          // SpreadsheetId is the only required input here; every other property is optional and is
          // simply omitted from the body when empty.
          if (ErrorContext.fY(sSpreadsheetId)) {
             throw new ApiException("500", "[{0}] parameter is required to perform this operation.", "SpreadsheetId");
          }
-         string sSheetId = olEContext.HY("Sheetid");
+         string sSheetId = olEContext.GetInput("Sheetid");
          // A value that does not parse becomes -1, so non-numeric text fails the same check as
          // zero or a negative number.
          if (!ErrorContext.fY(sSheetId) && ErrorContext.YD(sSheetId, -1) <= 0) {
             throw new ApiException("500", "[{0}] parameter must be an integer greater than 0", "SheetId");
          }
-         string sIndex = olEContext.HY("index");
+         string sIndex = olEContext.GetInput("index");
          if (!ErrorContext.fY(sIndex) && ErrorContext.YD(sIndex, -1) < 0) {
             throw new ApiException("500", "[{0}] parameter must be an integer greater than or equal to 0", "Index");
          }
-         string sRowCount = olEContext.HY("rowCount");
+         string sRowCount = olEContext.GetInput("rowCount");
          if (!ErrorContext.fY(sRowCount) && ErrorContext.YD(sRowCount, -1) <= 0) {
             throw new ApiException("500", "[{0}] parameter must be an integer greater than 0", "RowCount");
          }
-         string sColumnCount = olEContext.HY("columnCount");
+         string sColumnCount = olEContext.GetInput("columnCount");
          if (!ErrorContext.fY(sColumnCount) && ErrorContext.YD(sColumnCount, -1) <= 0) {
             throw new ApiException("500", "[{0}] parameter must be an integer greater than 0", "ColumnCount");
          }
-         string sFrozenRowCount = olEContext.HY("frozenRowCount");
+         string sFrozenRowCount = olEContext.GetInput("frozenRowCount");
          if (!ErrorContext.fY(sFrozenRowCount) && ErrorContext.YD(sFrozenRowCount, -1) <= 0) {
             throw new ApiException("500", "[{0}] parameter must be an integer greater than 0", "FrozenRowCount");
          }
-         string sFrozenColumnCount = olEContext.HY("frozenColumnCount");
+         string sFrozenColumnCount = olEContext.GetInput("frozenColumnCount");
          if (!ErrorContext.fY(sFrozenColumnCount) && ErrorContext.YD(sFrozenColumnCount, -1) <= 0) {
             throw new ApiException("500", "[{0}] parameter must be an integer greater than 0", "FrozenColumnCount");
          }
-         string sSheetType = olEContext.HY("sheetType");
+         string sSheetType = olEContext.GetInput("sheetType");
          // Matching is done by StringHelper.EqualsIgnoreCase and the matched value is then written out as GRID or
          // OBJECT; any other text is rejected.
          if (!ErrorContext.fY(sSheetType)) {

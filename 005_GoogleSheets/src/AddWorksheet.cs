@@ -29,9 +29,9 @@ if(ErrorContext.s()) ErrorContext.OU( context , null);
 Config = context;
 string authToken = base.GetAuthToken(context, ServiceName);
 string feedUrl="";
-string feedLink = context.HY("feedlink");
-string id = context.HY("id");
-string name = context.HY("name");
+string feedLink = context.GetInput("feedlink");
+string id = context.GetInput("id");
+string name = context.GetInput("name");
 
 if( !ErrorContext.fY(feedLink) ) feedUrl = feedLink;
 else if(!ErrorContext.fY(id)) feedUrl = GoogleSheetsBase.FeedsBaseUrl + "worksheets/" + StringHelper.SubstringFrom(id, id.LastIndexOf("/") + 1) + "/private/full";
@@ -42,9 +42,9 @@ else if( !ErrorContext.fY(name)){
 }
 else throw ApiErrorFactory.Create("AddWorksheetException", "The feed link, Id, or name must be specified.", new object[] {});
 
-string rowCount = context.HY("numRows");
-string columnCount = context.HY("numColumns");
-string title = context.HY("worksheet");
+string rowCount = context.GetInput("numRows");
+string columnCount = context.GetInput("numColumns");
+string title = context.GetInput("worksheet");
 
 // A blank worksheet name leaves out the title element.
 string entryXml = BuildWorksheetXml(title,rowCount,columnCount);

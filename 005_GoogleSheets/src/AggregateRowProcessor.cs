@@ -17,7 +17,7 @@ namespace GoogleSheets
 			string[] expr;
 			string str;
 			string objType;
-			EvdeFen.Sql.ColumnInfo[] oInfos = SqlApiHelpers.GetColumnSet(a, a.HY("TableName")).R();
+			EvdeFen.Sql.ColumnInfo[] oInfos = SqlApiHelpers.GetColumnSet(a, a.GetInput("TableName")).R();
 			for (int nIndex = 0; nIndex < oInfos.Length; nIndex++)
 			{
 				c = oInfos[nIndex];

@@ -7,7 +7,7 @@ namespace GoogleSheets
     {
         public override void Initialize(IRequestContext a)
         {
-            ColumnInfo[] array = SqlApiHelpers.GetColumnSet(a, a.HY("query:table")).R();
+            ColumnInfo[] array = SqlApiHelpers.GetColumnSet(a, a.GetInput("query:table")).R();
             for (int i = 0; i < array.Length; i++)
             {
                 ColumnInfo columnInfo = array[i];

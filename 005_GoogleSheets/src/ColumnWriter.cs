@@ -13,11 +13,11 @@ namespace GoogleSheets
         public override void Initialize(IRequestContext olEContext) {
             rowIndex = 1;
             // ReadAsNull fills blanks with null; any other mode fills them with "".
-            emptyValue = (ErrorContext.YP(olEContext.HY("NullValueMode"), "ReadAsNull")) ? null : "";
+            emptyValue = (ErrorContext.YP(olEContext.GetInput("NullValueMode"), "ReadAsNull")) ? null : "";
             // The count is one more than the given value, and 0 when none is given, which turns
             // off the padding below.
-            columnCount = ErrorContext.YD(olEContext.HY("transform:colcount"), -1) + 1;
-            showEmptyRows = ErrorContext.Ys(olEContext.HY("ShowEmptyRows"), false);
+            columnCount = ErrorContext.YD(olEContext.GetInput("transform:colcount"), -1) + 1;
+            showEmptyRows = ErrorContext.Ys(olEContext.GetInput("ShowEmptyRows"), false);
         }
         public override void ProcessRow(Item row) {
             ObjectList cells = new ObjectList();

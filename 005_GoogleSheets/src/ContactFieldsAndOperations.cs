@@ -303,126 +303,126 @@ namespace GoogleSheets {
             if (ErrorContext.s()) { ErrorContext.OU(context, null); }
             ContactEntry entry = new ContactEntry();
             agt = context;
-            string fullName = context.HY("fullname");
+            string fullName = context.GetInput("fullname");
             entry.SetFullName(fullName);
-            string nickname = context.HY("nickname");
+            string nickname = context.GetInput("nickname");
             entry.SetNickname(nickname);
-            string orgName = context.HY("orgname");
+            string orgName = context.GetInput("orgname");
             entry.SetOrgName(orgName);
-            string orgTitle = context.HY("orgtitle");
+            string orgTitle = context.GetInput("orgtitle");
             entry.SetOrgTitle(orgTitle);
-            string billingInfo = context.HY("billinginfo");
+            string billingInfo = context.GetInput("billinginfo");
             entry.SetBillingInfo(billingInfo);
-            string birthday = context.HY("birthday");
+            string birthday = context.GetInput("birthday");
             entry.SetBirthday(birthday);
-            string gender = context.HY("gender");
+            string gender = context.GetInput("gender");
             entry.SetGender(gender);
-            string notes = context.HY("notes");
+            string notes = context.GetInput("notes");
             entry.SetContent(notes);
-            int eventTypeCount = context.Ha("eventtype");
+            int eventTypeCount = context.GetInputCount("eventtype");
             // When no "event" input is present, the event values are taken from "when", the name
             // the description advertises. The value count drives the loop, so the number of event
             // types may exceed it but not fall short of it.
-            string eventName = (context.Ha("event") > 0) ? "event" : "when";
-            int eventCount = context.Ha(eventName);
+            string eventName = (context.GetInputCount("event") > 0) ? "event" : "when";
+            int eventCount = context.GetInputCount(eventName);
             for (int i = 0; i < eventCount; i++) {
                 // Inputs are numbered from 1, so index i reads "event#1" or "when#1" when i is 0.
-                string when = context.HY(string.Concat(eventName, "#", (i + 1)));
+                string when = context.GetInput(string.Concat(eventName, "#", (i + 1)));
                 // The check runs inside the loop, after the value is read. It throws only when a
                 // value has no matching type at the same 1-based index; extra types are ignored.
                 if (i >= eventTypeCount) { throw ApiErrorFactory.Create("Contact Create", "You must specify an equal number of Event Types and Event Values"); }
-                EventType eventType = EventType.Parse(context.HY(string.Concat("eventtype#", (i + 1))));
+                EventType eventType = EventType.Parse(context.GetInput(string.Concat("eventtype#", (i + 1))));
                 // Each event is attached through AddCustomField together with its parsed type.
                 entry.AddCustomField(when, eventType);
             }
-            int emailTypeCount = context.Ha("emailaddresstype");
-            int emailCount = context.Ha("emailaddress");
+            int emailTypeCount = context.GetInputCount("emailaddresstype");
+            int emailCount = context.GetInputCount("emailaddress");
             for (int i = 0; i < emailCount; i++) {
-                string email = context.HY(string.Concat("emailaddress#", (i + 1)));
+                string email = context.GetInput(string.Concat("emailaddress#", (i + 1)));
                 if (i >= emailTypeCount) { throw ApiErrorFactory.Create("Contact Create", "You must specify an equal number of Email Types and Email Values"); }
-                EmailAddressType emailType = EmailAddressType.Parse(context.HY(string.Concat("emailaddresstype#", (i + 1))));
+                EmailAddressType emailType = EmailAddressType.Parse(context.GetInput(string.Concat("emailaddresstype#", (i + 1))));
                 // Only the first e-mail address (i == 0) is flagged true in the third argument.
                 // Every later one is flagged false, whatever its type.
                 entry.AddEmail(email, emailType, i == 0);
             }
-            int phoneTypeCount = context.Ha("phonenumbertype");
-            int phoneCount = context.Ha("phonenumber");
+            int phoneTypeCount = context.GetInputCount("phonenumbertype");
+            int phoneCount = context.GetInputCount("phonenumber");
             for (int i = 0; i < phoneCount; i++) {
-                string phone = context.HY(string.Concat("phonenumber#", (i + 1)));
+                string phone = context.GetInput(string.Concat("phonenumber#", (i + 1)));
                 if (i >= phoneTypeCount) { throw ApiErrorFactory.Create("Contact Create", "You must specify an equal number of PhoneNumber Types and PhoneNumber Values"); }
-                PhoneNumberType phoneType = PhoneNumberType.Parse(context.HY(string.Concat("phonenumbertype#", (i + 1))));
+                PhoneNumberType phoneType = PhoneNumberType.Parse(context.GetInput(string.Concat("phonenumbertype#", (i + 1))));
                 entry.AddPhone(phone, phoneType, i == 0);
             }
-            int addressTypeCount = context.Ha("addresstype");
-            int addressCount = context.Ha("address");
+            int addressTypeCount = context.GetInputCount("addresstype");
+            int addressCount = context.GetInputCount("address");
             for (int i = 0; i < addressCount; i++) {
-                string address = context.HY(string.Concat("address#", (i + 1)));
+                string address = context.GetInput(string.Concat("address#", (i + 1)));
                 if (i >= addressTypeCount) { throw ApiErrorFactory.Create("Contact Create", "You must specify an equal number of Address Types and Address Values"); }
                 // Postal addresses reuse EmailAddressType for their home, work or other type. An
                 // address type that is not a known label gets a custom type, just as an e-mail
                 // type does.
-                EmailAddressType addressType = EmailAddressType.Parse(context.HY(string.Concat("addresstype#", (i + 1))));
+                EmailAddressType addressType = EmailAddressType.Parse(context.GetInput(string.Concat("addresstype#", (i + 1))));
                 entry.AddAddress(address, addressType, i == 0);
             }
-            int relationTypeCount = context.Ha("relationtype");
+            int relationTypeCount = context.GetInputCount("relationtype");
             // When no "relation" input is present, the relation values are read from "person", the
             // name the description advertises.
-            string relationName = (context.Ha("relation") > 0) ? "relation" : "person";
-            int relationCount = context.Ha(relationName);
+            string relationName = (context.GetInputCount("relation") > 0) ? "relation" : "person";
+            int relationCount = context.GetInputCount(relationName);
             for (int i = 0; i < relationCount; i++) {
-                string person = context.HY(string.Concat(relationName, "#", (i + 1)));
+                string person = context.GetInput(string.Concat(relationName, "#", (i + 1)));
                 if (i >= relationTypeCount) { throw ApiErrorFactory.Create("Contact Create", "You must specify an equal number of Relation Types and Relation Values"); }
-                RelationType relationType = RelationType.Parse(context.HY(string.Concat("relationtype#", (i + 1))));
+                RelationType relationType = RelationType.Parse(context.GetInput(string.Concat("relationtype#", (i + 1))));
                 entry.AddRelation(person, relationType);
             }
-            int websiteTypeCount = context.Ha("websitetype");
-            int websiteCount = context.Ha("website");
+            int websiteTypeCount = context.GetInputCount("websitetype");
+            int websiteCount = context.GetInputCount("website");
             for (int i = 0; i < websiteCount; i++) {
-                string website = context.HY(string.Concat("website#", (i + 1)));
+                string website = context.GetInput(string.Concat("website#", (i + 1)));
                 if (i >= websiteTypeCount) { throw ApiErrorFactory.Create("Contact Create", "You must specify an equal number of Website Types and Website Values"); }
-                WebsiteType websiteType = WebsiteType.Parse(context.HY(string.Concat("websitetype#", (i + 1))));
+                WebsiteType websiteType = WebsiteType.Parse(context.GetInput(string.Concat("websitetype#", (i + 1))));
                 entry.AddWebsite(website, websiteType, i == 0);
             }
-            int imTypeCount = context.Ha("imtype");
-            int imCount = context.Ha("im");
+            int imTypeCount = context.GetInputCount("imtype");
+            int imCount = context.GetInputCount("im");
             for (int i = 0; i < imCount; i++) {
-                string im = context.HY(string.Concat("im#", (i + 1)));
+                string im = context.GetInput(string.Concat("im#", (i + 1)));
                 if (i >= imTypeCount) { throw ApiErrorFactory.Create("Contact Create", "You must specify an equal number of IM Types and IM Values"); }
-                ImProtocol protocol = ImProtocol.Parse(context.HY(string.Concat("imtype#", (i + 1))));
+                ImProtocol protocol = ImProtocol.Parse(context.GetInput(string.Concat("imtype#", (i + 1))));
                 entry.AddInstantMessage(im, protocol, i == 0);
             }
-            int groupCount = context.Ha("group");
+            int groupCount = context.GetInputCount("group");
             for (int i = 0; i < groupCount; i++) {
-                string group = context.HY(string.Concat("group#", (i + 1)));
+                string group = context.GetInput(string.Concat("group#", (i + 1)));
                 entry.AddGroupMembership(group);
             }
-            int userDefinedCount = context.Ha("userdefinedname");
+            int userDefinedCount = context.GetInputCount("userdefinedname");
             // User-defined names and values must have the same count. This is checked before the
             // loop, unlike the per-index type checks above.
-            if (userDefinedCount != context.Ha("userdefinedvalue")) { throw ApiErrorFactory.Create("Contact Create", "The UserDefinedName count must equal the UserDefinedValue count."); }
+            if (userDefinedCount != context.GetInputCount("userdefinedvalue")) { throw ApiErrorFactory.Create("Contact Create", "The UserDefinedName count must equal the UserDefinedValue count."); }
             for (int i = 0; i < userDefinedCount; i++) {
                 // These are read with a zero-based index passed to aS, not with a "name#n" key
                 // built by Concat.
-                string name = context.aS("userdefinedname", i);
-                string value = context.aS("userdefinedvalue", i);
+                string name = context.GetInput("userdefinedname", i);
+                string value = context.GetInput("userdefinedvalue", i);
                 // User-defined fields are added with AddExtendedProperty, while extended
                 // properties below go through AddCustomItem.
                 entry.AddExtendedProperty(name, value);
             }
-            int propertyNameCount = context.Ha("extendedpropertyname");
-            int propertyValueCount = context.Ha("extendedpropertyvalue");
+            int propertyNameCount = context.GetInputCount("extendedpropertyname");
+            int propertyValueCount = context.GetInputCount("extendedpropertyvalue");
             // The type count may be shorter than the name count. Any missing trailing type falls
             // back to KeyValuePair.
-            int propertyTypeCount = context.Ha("extendedpropertytype");
+            int propertyTypeCount = context.GetInputCount("extendedpropertytype");
             // Only names and values must match in count; types are optional.
             if (propertyNameCount != propertyValueCount) { throw ApiErrorFactory.Create("Contact Create", "The ExtendedPropertyName count must equal the ExtendPropertyValue count."); }
             for (int i = 0; i < propertyNameCount; i++) {
-                string name = context.aS("extendedpropertyname", i);
-                string value = context.aS("extendedpropertyvalue", i);
+                string name = context.GetInput("extendedpropertyname", i);
+                string value = context.GetInput("extendedpropertyvalue", i);
                 // A type that is neither "keyvaluepair" nor "xmlblob" (compared
                 // case-insensitively) makes Parse throw. In that case the whole create fails
                 // before any request is sent.
-                ExtendedPropertyType propertyType = (i < propertyTypeCount) ? ExtendedPropertyType.Parse(context.aS("extendedpropertytype", i)) : ExtendedPropertyType.KeyValuePair;
+                ExtendedPropertyType propertyType = (i < propertyTypeCount) ? ExtendedPropertyType.Parse(context.GetInput("extendedpropertytype", i)) : ExtendedPropertyType.KeyValuePair;
                 entry.AddItem(name, value, propertyType);
             }
             agt = context;
@@ -433,8 +433,8 @@ namespace GoogleSheets {
             // An empty "domain" input sends the entry to the default contacts feed. Otherwise the
             // feed URL is built from the domain. Both branches send the same XML with protocol
             // version "3.0".
-            if (ErrorContext.fY(context.HY("domain"))) { response = this.SendRequestWithVersion(GoogleServiceBase.InsertAction, entry.ToXml(), authToken, ContactsFeedClient.DefaultContactsFeedUrl, "3.0"); }
-            else { response = this.SendRequestWithVersion(GoogleServiceBase.InsertAction, entry.ToXml(), authToken, ContactsFeedClient.GetContactsFeedUrl(context.HY("domain")), "3.0"); }
+            if (ErrorContext.fY(context.GetInput("domain"))) { response = this.SendRequestWithVersion(GoogleServiceBase.InsertAction, entry.ToXml(), authToken, ContactsFeedClient.DefaultContactsFeedUrl, "3.0"); }
+            else { response = this.SendRequestWithVersion(GoogleServiceBase.InsertAction, entry.ToXml(), authToken, ContactsFeedClient.GetContactsFeedUrl(context.GetInput("domain")), "3.0"); }
             Reader = new FeedCacheSettings();
             Reader.oc(true);
             Reader.ow("CacheContent=true");
@@ -525,7 +525,7 @@ namespace GoogleSheets {
         private string authToken = ""; private string response = "";
 
         public void Execute(IRequestContext context) {
-            string selfLink; if (ErrorContext.s()) { ErrorContext.OU(context, null); } agt = context; this.authToken = GetAuthToken(context, ContactsFeedClient.ContactsProjection); selfLink = context.HY("selflink");
+            string selfLink; if (ErrorContext.s()) { ErrorContext.OU(context, null); } agt = context; this.authToken = GetAuthToken(context, ContactsFeedClient.ContactsProjection); selfLink = context.GetInput("selflink");
             // An empty response is treated as no result and throws before any parsing. A non-empty
             // response is loaded into a new cache reader and parsed as a contact entry.
             this.response = SendRequestWithVersion(GoogleServiceBase.GetAction, null, authToken, selfLink, "3.0"); if (ErrorContext.fY(response)) { throw ApiErrorFactory.Create("ContactGetException", "No results were returned."); }

@@ -19,7 +19,7 @@ namespace GoogleSheets
 			// The token is requested for the contacts projection, so the update uses the contacts
 			// scope whatever service the caller might name.
 			string authToken = this.GetAuthToken(context, ContactsFeedClient.ContactsProjection);
-			string editLink = context.HY("editlink");
+			string editLink = context.GetInput("editlink");
 			// The existing entry is read first so that fields the caller leaves out keep their
 			// current values in the document sent back.
 			string response = this.SendRequestWithVersion(GoogleServiceBase.GetAction, null, authToken, editLink, "3.0");
@@ -34,7 +34,7 @@ namespace GoogleSheets
 			this.Reader.ow("CacheContent=true");
 			this.Reader.oT(response);
 			ContactEntry contact = this.ParseContact(context, "/entry");
-			string etag = context.HY("etag");
+			string etag = context.GetInput("etag");
 			ObjectMap headers = new ObjectMap();
 			// With no etag the header is "*", which matches any version and overwrites changes
 			// made by others. A real etag makes the server reject a stale update.
@@ -47,12 +47,12 @@ namespace GoogleSheets
 				headers.p("If-Match", "*");
 			}
 
-			string fullName = context.HY("fullname");
-			string namePrefix = context.HY("namePrefix");
-			string givenName = context.HY("givenName");
-			string additionalName = context.HY("additionalName");
-			string familyName = context.HY("familyName");
-			string nameSuffix = context.HY("nameSuffix");
+			string fullName = context.GetInput("fullname");
+			string namePrefix = context.GetInput("namePrefix");
+			string givenName = context.GetInput("givenName");
+			string additionalName = context.GetInput("additionalName");
+			string familyName = context.GetInput("familyName");
+			string nameSuffix = context.GetInput("nameSuffix");
 			// A full name wins over the name parts: setting it blanks all five parts, and any
 			// parts passed in the same call are ignored.
 			if (fullName != null)
@@ -100,37 +100,37 @@ namespace GoogleSheets
 					contact.SetNameSuffix(nameSuffix);
 				}
 			}
-			string nickname = context.HY("nickname");
+			string nickname = context.GetInput("nickname");
 			if (nickname != null)
 			{
 				contact.SetNickname(nickname);
 			}
-			string orgName = context.HY("orgname");
+			string orgName = context.GetInput("orgname");
 			if (orgName != null)
 			{
 				contact.SetOrgName(orgName);
 			}
-			string orgTitle = context.HY("orgtitle");
+			string orgTitle = context.GetInput("orgtitle");
 			if (orgTitle != null)
 			{
 				contact.SetOrgTitle(orgTitle);
 			}
-			string billingInfo = context.HY("billinginfo");
+			string billingInfo = context.GetInput("billinginfo");
 			if (billingInfo != null)
 			{
 				contact.SetBillingInfo(billingInfo);
 			}
-			string gender = context.HY("gender");
+			string gender = context.GetInput("gender");
 			if (gender != null)
 			{
 				contact.SetGender(gender);
 			}
-			string birthday = context.HY("birthday");
+			string birthday = context.GetInput("birthday");
 			if (birthday != null)
 			{
 				contact.SetBirthday(birthday);
 			}
-			string notes = context.HY("notes");
+			string notes = context.GetInput("notes");
 			if (notes != null)
 			{
 				contact.SetContent(notes);
@@ -139,11 +139,11 @@ namespace GoogleSheets
 			// One set is reused by every list below and cleared before each one. For each kind of
 			// value it records which types have already been wiped in this call.
 			ObjectList seenKeys = new ObjectList();
-			int eventTypeCount = context.Ha("eventtype");
+			int eventTypeCount = context.GetInputCount("eventtype");
 			string eventKey;
 			// The "event" key is used when it has values and "when" otherwise. Both names are
 			// accepted, and "event" takes precedence.
-			if (context.Ha("event") > 0)
+			if (context.GetInputCount("event") > 0)
 			{
 				eventKey = "event";
 			}
@@ -152,18 +152,18 @@ namespace GoogleSheets
 				eventKey = "when";
 			}
 			
-			int eventCount = context.Ha(eventKey);
+			int eventCount = context.GetInputCount(eventKey);
 			seenKeys.Clear();
 			for (int i = 0; i < eventCount; i++)
 			{
-				string eventValue = context.HY(eventKey + "#" + (i + 1));
+				string eventValue = context.GetInput(eventKey + "#" + (i + 1));
 				// Values are paired with types by position, so each value needs a type at the same
 				// index. Extra types with no value are ignored.
 				if (i >= eventTypeCount)
 				{
 					throw ApiErrorFactory.Create("ContactUpdateException", "You must specify an equal number of Event Types and Event Values");
 				}
-				EventType eventType = EventType.Parse(context.HY("eventtype#" + (i + 1)));
+				EventType eventType = EventType.Parse(context.GetInput("eventtype#" + (i + 1)));
 				// The stored fields of a type are removed only the first time that type appears.
 				// Later values of the same type then add to the list instead of replacing it.
 				// Example: HOME a, HOME b gives [a, b].
@@ -182,18 +182,18 @@ namespace GoogleSheets
 				}
 			}
 
-			int emailTypeCount = context.Ha("emailaddresstype");
-			int emailCount = context.Ha("emailaddress");
+			int emailTypeCount = context.GetInputCount("emailaddresstype");
+			int emailCount = context.GetInputCount("emailaddress");
 			seenKeys.Clear();
 			bool isPrimary;
 			for (int i = 0; i < emailCount; i++)
 			{
-				string email = context.HY("emailaddress#" + (i + 1));
+				string email = context.GetInput("emailaddress#" + (i + 1));
 				if (i >= emailTypeCount)
 				{
 					throw ApiErrorFactory.Create("ContactUpdateException", "You must specify an equal number of Email Types and Email Values");
 				}
-				EmailAddressType emailType = EmailAddressType.Parse(context.HY("emailaddresstype#" + (i + 1)));
+				EmailAddressType emailType = EmailAddressType.Parse(context.GetInput("emailaddresstype#" + (i + 1)));
 				if (!seenKeys.Contains(emailType))
 				{
 					contact.RemoveEmailsOfType(emailType);
@@ -212,17 +212,17 @@ namespace GoogleSheets
 				}
 			}
 
-			int phoneTypeCount = context.Ha("phonenumbertype");
-			int phoneCount = context.Ha("phonenumber");
+			int phoneTypeCount = context.GetInputCount("phonenumbertype");
+			int phoneCount = context.GetInputCount("phonenumber");
 			seenKeys.Clear();
 			for (int i = 0; i < phoneCount; i++)
 			{
-				string phone = context.HY("phonenumber#" + (i + 1));
+				string phone = context.GetInput("phonenumber#" + (i + 1));
 				if (i >= phoneTypeCount)
 				{
 					throw ApiErrorFactory.Create("ContactUpdateException", "You must specify an equal number of PhoneNumber Types and PhoneNumber Values");
 				}
-				PhoneNumberType phoneType = PhoneNumberType.Parse(context.HY("phonenumbertype#" + (i + 1)));
+				PhoneNumberType phoneType = PhoneNumberType.Parse(context.GetInput("phonenumbertype#" + (i + 1)));
 				if (!seenKeys.Contains(phoneType))
 				{
 					contact.RemovePhonesOfType(phoneType);
@@ -239,19 +239,19 @@ namespace GoogleSheets
 				}
 			}
 
-			int addressTypeCount = context.Ha("addresstype");
-			int addressCount = context.Ha("address");
+			int addressTypeCount = context.GetInputCount("addresstype");
+			int addressCount = context.GetInputCount("address");
 			seenKeys.Clear();
 			for (int i = 0; i < addressCount; i++)
 			{
-				string address = context.HY("address#" + (i + 1));
+				string address = context.GetInput("address#" + (i + 1));
 				if (i >= addressTypeCount)
 				{
 					throw ApiErrorFactory.Create("ContactUpdateException", "You must specify an equal number of Address Types and Address Values");
 				}
 				// Address types are parsed with the e-mail type parser, so addresses accept the
 				// e-mail type values.
-				EmailAddressType addressType = EmailAddressType.Parse(context.HY("addresstype#" + (i + 1)));
+				EmailAddressType addressType = EmailAddressType.Parse(context.GetInput("addresstype#" + (i + 1)));
 				if (!seenKeys.Contains(addressType))
 				{
 					contact.RemoveAddressesOfType(addressType);
@@ -270,9 +270,9 @@ namespace GoogleSheets
 
 			// As with events, "relation" takes precedence and "person" is the fallback input name.
 			// Relations have no primary flag.
-			int relationTypeCount = context.Ha("relationtype");
+			int relationTypeCount = context.GetInputCount("relationtype");
 			string relationKey;
-			if (context.Ha("relation") > 0)
+			if (context.GetInputCount("relation") > 0)
 			{
 				relationKey = "relation";
 			}
@@ -281,16 +281,16 @@ namespace GoogleSheets
 				relationKey = "person";
 			}
 			
-			int relationCount = context.Ha(relationKey);
+			int relationCount = context.GetInputCount(relationKey);
 			seenKeys.Clear();
 			for (int i = 0; i < relationCount; i++)
 			{
-				string relation = context.HY(relationKey + "#" + (i + 1));
+				string relation = context.GetInput(relationKey + "#" + (i + 1));
 				if (i >= relationTypeCount)
 				{
 					throw ApiErrorFactory.Create("ContactUpdateException", "You must specify an equal number of Relation Types and Relation Values");
 				}
-				RelationType relationType = RelationType.Parse(context.HY("relationtype#" + (i + 1)));
+				RelationType relationType = RelationType.Parse(context.GetInput("relationtype#" + (i + 1)));
 				if (!seenKeys.Contains(relationType))
 				{
 					contact.RemoveRelationsOfType(relationType);
@@ -302,17 +302,17 @@ namespace GoogleSheets
 				}
 			}
 
-			int websiteTypeCount = context.Ha("websitetype");
-			int websiteCount = context.Ha("website");
+			int websiteTypeCount = context.GetInputCount("websitetype");
+			int websiteCount = context.GetInputCount("website");
 			seenKeys.Clear();
 			for (int i = 0; i < websiteCount; i++)
 			{
-				string website = context.HY("website#" + (i + 1));
+				string website = context.GetInput("website#" + (i + 1));
 				if (i >= websiteTypeCount)
 				{
 					throw ApiErrorFactory.Create("ContactUpdateException", "You must specify an equal number of Website Types and Website Values");
 				}
-				WebsiteType websiteType = WebsiteType.Parse(context.HY("websitetype#" + (i + 1)));
+				WebsiteType websiteType = WebsiteType.Parse(context.GetInput("websitetype#" + (i + 1)));
 				if (!seenKeys.Contains(websiteType))
 				{
 					contact.RemoveWebsitesOfType(websiteType);
@@ -329,17 +329,17 @@ namespace GoogleSheets
 				}
 			}
 
-			int imTypeCount = context.Ha("imtype");
-			int imCount = context.Ha("im");
+			int imTypeCount = context.GetInputCount("imtype");
+			int imCount = context.GetInputCount("im");
 			seenKeys.Clear();
 			for (int i = 0; i < imCount; i++)
 			{
-				string im = context.HY("im#" + (i + 1));
+				string im = context.GetInput("im#" + (i + 1));
 				if (i >= imTypeCount)
 				{
 					throw ApiErrorFactory.Create("ContactUpdateException", "You must specify an equal number of IM Types and IM Values");
 				}
-				ImProtocol protocol = ImProtocol.Parse(context.HY("imtype#" + (i + 1)));
+				ImProtocol protocol = ImProtocol.Parse(context.GetInput("imtype#" + (i + 1)));
 				if (!seenKeys.Contains(protocol))
 				{
 					contact.RemoveInstantMessagesOfProtocol(protocol);
@@ -356,7 +356,7 @@ namespace GoogleSheets
 				}
 			}
 
-			int groupCount = context.Ha("group");
+			int groupCount = context.GetInputCount("group");
 			// Any group input replaces all memberships. An empty group value clears the list
 			// again, dropping groups added earlier in the same loop.
 			if (groupCount > 0)
@@ -365,7 +365,7 @@ namespace GoogleSheets
 			}
 			for (int i = 0; i < groupCount; i++)
 			{
-				string group = context.HY("group#" + (i + 1));
+				string group = context.GetInput("group#" + (i + 1));
 				if (!ErrorContext.fY(group))
 				{
 					contact.AddGroupMembership(group);
@@ -376,8 +376,8 @@ namespace GoogleSheets
 				}
 			}
 
-			int userDefinedNameCount = context.Ha("userdefinedname");
-			int userDefinedValueCount = context.Ha("userdefinedvalue");
+			int userDefinedNameCount = context.GetInputCount("userdefinedname");
+			int userDefinedValueCount = context.GetInputCount("userdefinedvalue");
 			// Here the names and values must match in count exactly, unlike the typed lists above,
 			// which only need at least as many types as values.
 			if (userDefinedNameCount != userDefinedValueCount)
@@ -387,8 +387,8 @@ namespace GoogleSheets
 			seenKeys.Clear();
 			for (int i = 0; i < userDefinedNameCount; i++)
 			{
-				string userDefinedName = context.aS("userdefinedname", i);
-				string userDefinedValue = context.aS("userdefinedvalue", i);
+				string userDefinedName = context.GetInput("userdefinedname", i);
+				string userDefinedValue = context.GetInput("userdefinedvalue", i);
 				// Names are compared case-insensitively. The first occurrence removes the stored
 				// property, and repeats add further entries under that name.
 				if (!seenKeys.Contains(userDefinedName.ToLower()))
@@ -399,9 +399,9 @@ namespace GoogleSheets
 				contact.AddExtendedProperty(userDefinedName, userDefinedValue);
 			}
 
-			int propertyNameCount = context.Ha("extendedpropertyname");
-			int propertyValueCount = context.Ha("extendedpropertyvalue");
-			int propertyTypeCount = context.Ha("extendedpropertytype");
+			int propertyNameCount = context.GetInputCount("extendedpropertyname");
+			int propertyValueCount = context.GetInputCount("extendedpropertyvalue");
+			int propertyTypeCount = context.GetInputCount("extendedpropertytype");
 			if (propertyNameCount != propertyValueCount)
 			{
 				throw ApiErrorFactory.Create("ContactUpdateException", "The ExtendedPropertyName count must equal the ExtendPropertyValue count.");
@@ -409,11 +409,11 @@ namespace GoogleSheets
 			seenKeys.Clear();
 			for (int i = 0; i < propertyNameCount; i++)
 			{
-				string propertyName = context.aS("extendedpropertyname", i);
-				string propertyValue = context.aS("extendedpropertyvalue", i);
+				string propertyName = context.GetInput("extendedpropertyname", i);
+				string propertyValue = context.GetInput("extendedpropertyvalue", i);
 				// A missing type at an index falls back to KeyValuePair, so types may be fewer
 				// than names.
-				ExtendedPropertyType type = ((i >= propertyTypeCount) ? ExtendedPropertyType.KeyValuePair : ExtendedPropertyType.Parse(context.aS("extendedpropertytype", i)));
+				ExtendedPropertyType type = ((i >= propertyTypeCount) ? ExtendedPropertyType.KeyValuePair : ExtendedPropertyType.Parse(context.GetInput("extendedpropertytype", i)));
 				if (!seenKeys.Contains(propertyName.ToLower()))
 				{
 					contact.RemoveCustomItem(propertyName);

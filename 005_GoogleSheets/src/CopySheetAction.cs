@@ -21,9 +21,9 @@ namespace GoogleSheets {
 
 			ErrorContext.az(olEContext.GetInputItem(), ojDcxt, false);
 
-            string sSpreadSheetId = olEContext.HY("SpreadsheetId");
-            string sSheetId = olEContext.HY("SheetId");
-            string destSpreadsheetId = olEContext.HY("DestinationSpreadsheetId");
+            string sSpreadSheetId = olEContext.GetInput("SpreadsheetId");
+            string sSheetId = olEContext.GetInput("SheetId");
+            string destSpreadsheetId = olEContext.GetInput("DestinationSpreadsheetId");
 
             ErrorContext.OV(sSpreadSheetId, ErrorContext.Kw("[{0}] parameter is required to perform this operation.", "SpreadSheetId"));
             ErrorContext.OV(sSheetId, ErrorContext.Kw("[{0}] parameter is required to perform this operation.", "SheetId"));
@@ -55,7 +55,7 @@ namespace GoogleSheets {
                 tempXojC.YT("SheetId", newSheetId);
 
                 // Check if a title was specified
-                if (!ErrorContext.fY(olEContext.HY("sheetname"))) {
+                if (!ErrorContext.fY(olEContext.GetInput("sheetname"))) {
                     // RenameSheetAction reads DestinationSpreadsheetId and sheetid from this same
                     // context, so the rename targets the copy in the destination spreadsheet.
                     ojDcxt.YT("SheetId", newSheetId);

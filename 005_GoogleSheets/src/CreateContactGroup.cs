@@ -21,7 +21,7 @@ namespace GoogleSheets
 
       // parse input
       agt=context;
-      string groupName=context.HY("group");
+      string groupName=context.GetInput("group");
       // An absent or empty group name is rejected before any request is sent.
       if(groupName==null  ||  groupName.Equals(""))
         throw ApiErrorFactory.Create("ContactGroupCreate","The name of the group must be specified.");
@@ -30,9 +30,9 @@ namespace GoogleSheets
       group.SetTitle(groupName);
 
       // extended property name and values
-      nameCount=context.Ha("extendedpropertyname");
-      valueCount=context.Ha("extendedpropertyvalue");
-      typeCount=context.Ha("extendedpropertytype");
+      nameCount=context.GetInputCount("extendedpropertyname");
+      valueCount=context.GetInputCount("extendedpropertyvalue");
+      typeCount=context.GetInputCount("extendedpropertytype");
       // Names and values are paired by index, so their counts must match; types may be fewer than
       // names.
       if(nameCount!=valueCount)
@@ -40,11 +40,11 @@ namespace GoogleSheets
 
       for(index=0;index<nameCount;++index)
       {
-        propertyName=context.aS("extendedpropertyname",index);
-        propertyValue=context.aS("extendedpropertyvalue",index);
+        propertyName=context.GetInput("extendedpropertyname",index);
+        propertyValue=context.GetInput("extendedpropertyvalue",index);
         // A property past the last supplied type gets KeyValuePair as its type, so passing no
         // types at all is allowed.
-        propertyType= ((index<typeCount) ? ExtendedPropertyType.Parse(context.aS("extendedpropertytype",index)) : ExtendedPropertyType.KeyValuePair);
+        propertyType= ((index<typeCount) ? ExtendedPropertyType.Parse(context.GetInput("extendedpropertytype",index)) : ExtendedPropertyType.KeyValuePair);
         group.AddItem(propertyName,propertyValue,propertyType);
       }//for
 

@@ -13,7 +13,7 @@ namespace GoogleSheets
 		public override void Initialize(IRequestContext a)
 		{
 			EvdeFen.Sql.ColumnInfo[] oInfos;
-			oInfos = SqlApiHelpers.ListColumnsForTable(a, a.HY("tablename"));
+			oInfos = SqlApiHelpers.ListColumnsForTable(a, a.GetInput("tablename"));
 			for (int nIndex = 0; nIndex < oInfos.Length; nIndex++)
 			{
 				EvdeFen.Sql.ColumnInfo z = oInfos[nIndex];

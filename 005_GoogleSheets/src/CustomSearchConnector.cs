@@ -82,7 +82,7 @@ namespace GoogleSheets
 		//Execute: This will handle the inputs and outputs of the operation.
 		public void Execute(IRequestContext context)
 		{
-			requestUrl = context.HY("url");
+			requestUrl = context.GetInput("url");
 			// Both the search id and the API key must be present in the connection string before
 			// any request is sent.
 			bool flag = !ErrorContext.fY(context.GetInputItem().Hr("CustomSearchId")) && !ErrorContext.fY(context.GetInputItem().Hr("ApiKey"));
@@ -101,21 +101,21 @@ namespace GoogleSheets
 				executor = new HttpExecutor();
 				httpRequest = new HttpRequest(settings);
 				httpRequest.B(executor);
-				string requestType = context.HY("requesttype");
+				string requestType = context.GetInput("requesttype");
 				string response = "";
 				writer = new ResultWriter(context);
 				flag = requestType.Equals("GET");
 				if (flag)
 				{
-					flag = ErrorContext.fY(context.HY("limit"));
+					flag = ErrorContext.fY(context.GetInput("limit"));
 					if (!flag)
 					{
-						limitVar = Int64.Parse(context.HY("limit"));
+						limitVar = Int64.Parse(context.GetInput("limit"));
 					}
-					flag = ErrorContext.fY(context.HY("resultsSoFar"));
+					flag = ErrorContext.fY(context.GetInput("resultsSoFar"));
 					if (!flag)
 					{
-						resultsSoFar = Int64.Parse(context.HY("resultsSoFar"));
+						resultsSoFar = Int64.Parse(context.GetInput("resultsSoFar"));
 					}
 					response = Call();
 					// An empty body is left as is. A body whose first non-blank character is "{"
@@ -132,9 +132,9 @@ namespace GoogleSheets
 					writer.F(false);
 					writer.dc("json");
 					ObjectMap aggregates = new ObjectMap();
-					for (int i = 0; i < context.Ha("aggregatexpaths"); i++)
+					for (int i = 0; i < context.GetInputCount("aggregatexpaths"); i++)
 					{
-						aggregates.p(context.aS("aggregatexpaths", i).ToLower(), context.aS("aggregatenames", i).ToLower());
+						aggregates.p(context.GetInput("aggregatexpaths", i).ToLower(), context.GetInput("aggregatenames", i).ToLower());
 					}
 					writer.t(aggregates);
 				}
@@ -155,23 +155,23 @@ namespace GoogleSheets
 					// When isbyid is "true", the single xpathbyid path is used. Otherwise
 					// every numbered XPaths input is written, starting at 1 and stopping at the
 					// first empty one.
-					flag = !ErrorContext.YP(context.HY("isbyid"), "true");
+					flag = !ErrorContext.YP(context.GetInput("isbyid"), "true");
 					if (!flag)
 					{
 						writer.u(response,
-								getXPathBasedOnElementMappings(context, context.HY("xpathbyid")),
-								context.HY("xpathbyid"),
+								getXPathBasedOnElementMappings(context, context.GetInput("xpathbyid")),
+								context.GetInput("xpathbyid"),
 								true);
 					}
 					else
 					{
 						for (int count = 1;
-							!ErrorContext.fY(context.HY("XPaths" + count));
+							!ErrorContext.fY(context.GetInput("XPaths" + count));
 							count++)
 						{
 							writer.u(response,
-									getXPathBasedOnElementMappings(context, context.HY("xpaths" + count)),
-									context.HY("xpaths" + count),
+									getXPathBasedOnElementMappings(context, context.GetInput("xpaths" + count)),
+									context.GetInput("xpaths" + count),
 									true);
 						}
 					}
@@ -186,10 +186,10 @@ namespace GoogleSheets
 		private ObjectMap getXPathBasedOnElementMappings(IRequestContext context, string basePath)
 		{
 			ObjectMap map = new ObjectMap();
-			for (int i = 0; i < context.Ha("elementmap:path"); i++)
+			for (int i = 0; i < context.GetInputCount("elementmap:path"); i++)
 			{
-				map.p(basePath + "/" + context.aS("elementmap:path", i),
-						context.aS("elementmap:name", i));
+				map.p(basePath + "/" + context.GetInput("elementmap:path", i),
+						context.GetInput("elementmap:name", i));
 			}
 			// totalResults is always mapped so paging can read it from each row.
 			map.p("/json/queries/nextPage/totalResults", "totalResults");

@@ -6,11 +6,11 @@ public void Execute(IRequestContext context) {
 		if(ErrorContext.s()) ErrorContext.OU(context, null);
 		Config = context;
 String authToken = base.GetAuthToken(context, ServiceName);
-string rowLink = context.HY("rowlink");
-string row = context.HY("row");
-string name = context.HY("name");
-string id = context.HY("id");
-string sheetName = context.HY("sheetname");
+string rowLink = context.GetInput("rowlink");
+string row = context.GetInput("row");
+string name = context.GetInput("name");
+string id = context.GetInput("id");
+string sheetName = context.GetInput("sheetname");
 string rowUrl = "";
 // A rowlink is used directly; otherwise the row number plus an id, or a name and sheetname, are
 // needed to look up the edit link.
@@ -26,10 +26,10 @@ else throw ApiErrorFactory.Create("DeleteRowException", "You must specify (a) ro
 ObjectMap headers = new ObjectMap();
 // With no etag, If-Match "*" deletes whatever version is current; when an etag is given, the
 // delete happens only if the row is unchanged.
-if(ErrorContext.fY(context.HY("etag")))
+if(ErrorContext.fY(context.GetInput("etag")))
 	headers.p("If-Match", "*");
 else
-	headers.p("If-Match", context.HY("etag"));
+	headers.p("If-Match", context.GetInput("etag"));
 
 string response=null;
 

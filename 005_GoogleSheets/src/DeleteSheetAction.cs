@@ -18,13 +18,13 @@ namespace GoogleSheets {
 
 			ErrorContext.az(olEcontext.GetInputItem(), ojDcxt, false);
 
-            string sSheetId = olEcontext.HY("Sheetid");
+            string sSheetId = olEcontext.GetInput("Sheetid");
             // Both ids are required; the request cannot name a sheet without them.
             if (ErrorContext.fY(sSheetId)) {
                throw new ApiException("500", "[{0}] parameter is required to perform this operation.", "SheetId");
             }
 
-            string sSpreadsheetid =  olEcontext.HY("spreadsheetid");       
+            string sSpreadsheetid =  olEcontext.GetInput("spreadsheetid");       
             if (ErrorContext.fY(sSpreadsheetid)) {
                throw new ApiException("500", "[{0}] parameter is required to perform this operation.", "SpreadsheetId");
             }

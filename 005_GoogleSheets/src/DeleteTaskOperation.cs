@@ -30,8 +30,8 @@ namespace GoogleSheets
             authToken = this.GetAuthToken(context, TasksApiBase.ServiceId);
 
             url = TasksApiBase.TasksBaseUrl + "lists/";
-            taskListId = context.HY("tasklistid");
-            taskId = context.HY("taskid");
+            taskListId = context.GetInput("tasklistid");
+            taskId = context.GetInput("taskid");
             // Both ids are required; neither is escaped before it is placed in the URL path.
             flag = !ErrorContext.fY(taskListId) && !ErrorContext.fY(taskId);
             if (!flag)

@@ -30,9 +30,9 @@ if(ErrorContext.s()) ErrorContext.OU( context , null);
 Config = context;
 string authToken = base.GetAuthToken(context,ServiceName);
 string worksheetUrl="";
-string feedLink = context.HY("feedlink");
-string id = context.HY("id");
-string name = context.HY("name");
+string feedLink = context.GetInput("feedlink");
+string id = context.GetInput("id");
+string name = context.GetInput("name");
 
 // Any of name, feedlink or id may decide the path; FindWorksheetEntry prefers a feedlink, then
 // the id, then the name.
@@ -52,10 +52,10 @@ int lastSlash = worksheetUrl.LastIndexOf('/');
 worksheetUrl = StringHelper.Substring(worksheetUrl,0,lastSlash) + "/private/full" + StringHelper.Substring(worksheetUrl,lastSlash,worksheetUrl.Length);
 
 ObjectMap headers = new ObjectMap();
-if(ErrorContext.fY(context.HY("etag")))
+if(ErrorContext.fY(context.GetInput("etag")))
 	headers.p("If-Match", "*");
 else
-	headers.p("If-Match", context.HY("etag"));
+	headers.p("If-Match", context.GetInput("etag"));
 
 string response =  SendRequestWithHeadersVersion(DeleteAction,null, authToken,worksheetUrl, headers, "3.0");
 

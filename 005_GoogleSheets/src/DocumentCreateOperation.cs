@@ -34,8 +34,8 @@ namespace GoogleSheets
 			s = GetAuthToken(l, DocsServiceBase.DocumentKindTerm);
 			uri = DocsServiceBase.DefaultFeedUrl;
 			
-			folderid = l.HY("folderid");
-			foldername = l.HY("foldername");
+			folderid = l.GetInput("folderid");
+			foldername = l.GetInput("foldername");
 			// folderid takes precedence over foldername; with neither given, the document is
 			// created at the feed root.
 			if(!ErrorContext.fY(folderid))
@@ -53,8 +53,8 @@ namespace GoogleSheets
 				uri = uri + "/" + ErrorContext.fV(id) + "/contents";
 			}
 			
-			name = l.HY("name");
-			type = l.HY("type");
+			name = l.GetInput("name");
+			type = l.GetInput("type");
 			if( (ErrorContext.fY(name))  ||  (ErrorContext.fY(type)) )
 				throw ApiErrorFactory.Create("DocsCreateException", "The name and the type of document must be specified.");
 			

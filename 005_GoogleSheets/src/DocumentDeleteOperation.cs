@@ -26,8 +26,8 @@ namespace GoogleSheets
 			}
 			agt = l;
 
-			id = l.HY("id");
-			name = l.HY("name");
+			id = l.GetInput("id");
+			name = l.GetInput("name");
 			
 			// At least one of name or id is needed; only name is passed to the lookup below.
 			if( (ErrorContext.fY(name)) && (ErrorContext.fY(id)) )
@@ -38,7 +38,7 @@ namespace GoogleSheets
 			
 			// isfolder defaults to false and is passed to the lookup to choose between folders and
 			// documents.
-			isfolder = ErrorContext.Ys(l.HY("isfolder"), false);
+			isfolder = ErrorContext.Ys(l.GetInput("isfolder"), false);
 
 			// get document id
 			d = FindEntryId(l, name, isfolder);
@@ -54,13 +54,13 @@ namespace GoogleSheets
 				param = new ObjectMap();
 				// With no etag the If-Match header is "*", which matches any version; a given etag
 				// limits the delete to that version.
-				if(ErrorContext.fY(l.HY("etag")))
+				if(ErrorContext.fY(l.GetInput("etag")))
 				{
 					param.p("If-Match", "*");
 				}
 				else
 				{
-					param.p("If-Match", l.HY("etag"));
+					param.p("If-Match", l.GetInput("etag"));
 				}
 				response = SendRequestWithHeadersVersion(GoogleServiceBase.DeleteAction, "", s, uri, param, "3.0");
 			}

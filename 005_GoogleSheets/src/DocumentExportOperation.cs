@@ -46,11 +46,11 @@ namespace GoogleSheets
 			agt = l;
 			platform = DocsServiceBase.DocumentKindTerm;
 			link = null;
-			id = l.HY("id");
-			name = l.HY("name");
+			id = l.GetInput("id");
+			name = l.GetInput("name");
 			// format is lowercased without a null check, so a missing format input fails here.
-			format = l.HY("format").ToLower();
-			charset = l.HY("charset");
+			format = l.GetInput("format").ToLower();
+			charset = l.GetInput("charset");
 			
 			if( (ErrorContext.fY(name))  &&  (ErrorContext.fY(id)) )
 				throw ApiErrorFactory.Create("DocsExportException", "You must specify either name or Id.");
@@ -83,11 +83,11 @@ namespace GoogleSheets
 				}
 				else if(format.Equals("csv"))
 				{
-					link = link + "&exportFormat=csv&gid=" + ErrorContext.fV(l.HY("sheet"));
+					link = link + "&exportFormat=csv&gid=" + ErrorContext.fV(l.GetInput("sheet"));
 				}
 				else if(format.Equals("pdf"))
 				{
-					link = link + "&exportFormat=pdf&gid=" + ErrorContext.fV(l.HY("sheet"));
+					link = link + "&exportFormat=pdf&gid=" + ErrorContext.fV(l.GetInput("sheet"));
 				}
 				else if(format.Equals("ods"))
 				{
@@ -95,11 +95,11 @@ namespace GoogleSheets
 				}
 				else if(format.Equals("tsv"))
 				{
-					link = link + "&exportFormat=tsv&gid=" + ErrorContext.fV(l.HY("sheet"));
+					link = link + "&exportFormat=tsv&gid=" + ErrorContext.fV(l.GetInput("sheet"));
 				}
 				else if(format.Equals("html"))
 				{
-					link = link + "&exportFormat=html&gid=" + ErrorContext.fV(l.HY("sheet"));
+					link = link + "&exportFormat=html&gid=" + ErrorContext.fV(l.GetInput("sheet"));
 				}
 			}
 			//////////////////////////////////////////////
@@ -132,7 +132,7 @@ namespace GoogleSheets
 			//////////////////////////////////////////////
 			else if(ids[0].ToLower().Equals("pdf")  ||  ids[0].ToLower().Equals("file"))
 			{
-				s = l.HY("pdflink");
+				s = l.GetInput("pdflink");
 				if(!ErrorContext.fY(s))
 				{
 					link = s;
@@ -166,15 +166,15 @@ namespace GoogleSheets
 				throw ApiErrorFactory.Create("DocsExportException", "No data was returned from the export.");
 			}
 			
-			if(!ErrorContext.fY(l.HY("localfile")))
+			if(!ErrorContext.fY(l.GetInput("localfile")))
 			{
-				ErrorContext.E(l, data, l.HY("localfile"));
+				ErrorContext.E(l, data, l.GetInput("localfile"));
 			}
 			// size is the length in characters of the response string, which can differ from the
 			// number of bytes written.
 			l.ar("size", response.Length  +  "");
-			l.ar("format", l.HY("format"));
-			l.ar("localfile", l.HY("localfile"));
+			l.ar("format", l.GetInput("format"));
+			l.ar("localfile", l.GetInput("localfile"));
 			l.ar("success", "true");
 			l.Log("Document exported", null);
 		}

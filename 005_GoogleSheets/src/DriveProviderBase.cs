@@ -27,53 +27,53 @@ namespace GoogleSheets {
       itemIndex = 0;
 
       // Make sure the resource Id is set
-      if(!ErrorContext.fY(Config.HY("ResourceId"))) {
-        ResourceId = Config.HY("ResourceId");
-      } else if(!ErrorContext.fY(Config.HY("Id"))) {
-        ResourceId = Config.HY("Id");
+      if(!ErrorContext.fY(Config.GetInput("ResourceId"))) {
+        ResourceId = Config.GetInput("ResourceId");
+      } else if(!ErrorContext.fY(Config.GetInput("Id"))) {
+        ResourceId = Config.GetInput("Id");
       }
 
       // Set whether or not we are using team drives
-      if(ErrorContext.YP(Config.HY("TeamDriveSupport"), "true")) {
+      if(ErrorContext.YP(Config.GetInput("TeamDriveSupport"), "true")) {
         TeamDriveSupport = true;
       }
 
-      MaxRetries = ErrorContext.YD(Config.HY("MaximumRequestRetries"), 5);
-      RetryWaitSeconds = ErrorContext.YD(Config.HY("RetryWaitTime"), 2);
+      MaxRetries = ErrorContext.YD(Config.GetInput("MaximumRequestRetries"), 5);
+      RetryWaitSeconds = ErrorContext.YD(Config.GetInput("RetryWaitTime"), 2);
 
-      if(!ErrorContext.fY(Config.HY("OAuthAccessToken"))) {
-        AccessToken = Config.HY("OAuthAccessToken");
+      if(!ErrorContext.fY(Config.GetInput("OAuthAccessToken"))) {
+        AccessToken = Config.GetInput("OAuthAccessToken");
       } else
-      if(!ErrorContext.fY(Config.HY("authtoken"))) {
-        AccessToken = Config.HY("authtoken");
+      if(!ErrorContext.fY(Config.GetInput("authtoken"))) {
+        AccessToken = Config.GetInput("authtoken");
       } else {
         throw DriveException.Create("Google Drive Exception", "You must supply the OAuthAccessToken.");
       }
       Connection.A("Bearer " + AccessToken);
 
-      if(ErrorContext.YP(Config.HY("OfflineTestsTcl"), "true")) {
-        Connection.AT("HostName=http://127.0.0.1:" + Config.HY("RandomTclServerPort"));
+      if(ErrorContext.YP(Config.GetInput("OfflineTestsTcl"), "true")) {
+        Connection.AT("HostName=http://127.0.0.1:" + Config.GetInput("RandomTclServerPort"));
       }
 
       // Set the http timeout from the timeout property
-      int n = BoolParser.ToInt(Config.HY("timeout"));
+      int n = BoolParser.ToInt(Config.GetInput("timeout"));
       if(n > 0) { Connection.Ak(n); }
 
       // Detect proxy settings, if indicated
-      if(ErrorContext.YP(Config.HY("proxy_auto"), "true")) {
+      if(ErrorContext.YP(Config.GetInput("proxy_auto"), "true")) {
         Connection.AT("RaiseProxyReadErrors=false");
         Connection.Rv(true);
       }
 
       // Set the proxy if indicated...
-      if(!ErrorContext.fY(Config.HY("proxy_server")) && !Config.HY("proxy_auto").Equals("true")) {
-        Connection.Rk(Config.HY("proxy_server"));
-        if(!ErrorContext.fY(Config.HY("proxy_port"))) {
-          Connection.RC(ErrorContext.YD(Config.HY("proxy_port"), 0));
+      if(!ErrorContext.fY(Config.GetInput("proxy_server")) && !Config.GetInput("proxy_auto").Equals("true")) {
+        Connection.Rk(Config.GetInput("proxy_server"));
+        if(!ErrorContext.fY(Config.GetInput("proxy_port"))) {
+          Connection.RC(ErrorContext.YD(Config.GetInput("proxy_port"), 0));
         }
 
         // What kind of proxy authentication should we use?
-        string authScheme = Config.HY("");
+        string authScheme = Config.GetInput("");
         if(!ErrorContext.fY(authScheme)) {
           if(StringHelper.EqualsIgnoreCase(authScheme, "basic")) { Connection.Rh(0);
           } else if(StringHelper.EqualsIgnoreCase(authScheme, "digest")) { Connection.Rh(1);
@@ -84,22 +84,22 @@ namespace GoogleSheets {
         }
 
         // Specify proxy credentials if indicated
-        if(!ErrorContext.fY(Config.HY("proxy_user"))) {
-          Connection.RT(Config.HY("proxy_user"));
+        if(!ErrorContext.fY(Config.GetInput("proxy_user"))) {
+          Connection.RT(Config.GetInput("proxy_user"));
         }
-        if(!ErrorContext.fY(Config.HY("proxy_password"))) {
-          Connection.Rb(Config.HY("proxy_password"));
+        if(!ErrorContext.fY(Config.GetInput("proxy_password"))) {
+          Connection.Rb(Config.GetInput("proxy_password"));
         }
 
         // If a proxy authorization string was indicated, use that in the 
         // header instead of username/password.
-        String proxyAuthorization = Config.HY("proxy_authtoken");
+        String proxyAuthorization = Config.GetInput("proxy_authtoken");
         if(!ErrorContext.fY(proxyAuthorization)) {
           Connection.AT("ProxyAuthorization=" + proxyAuthorization);
         }
 
         // What kind of SSL do we want to use?
-        String sslType = Config.HY("proxy_ssltype");
+        String sslType = Config.GetInput("proxy_ssltype");
         if(StringHelper.EqualsIgnoreCase(sslType,"auto")) { Connection.RP(0);
         } else if(StringHelper.EqualsIgnoreCase(sslType,"always")) { Connection.RP(1);
         } else if(StringHelper.EqualsIgnoreCase(sslType,"never")) { Connection.RP(2);
@@ -108,19 +108,19 @@ namespace GoogleSheets {
       }
 
       // Set a firewall, if indicated
-      string firewallHost = Config.HY("firewall_server");
+      string firewallHost = Config.GetInput("firewall_server");
       if(!ErrorContext.fY(firewallHost)) {
         Connection.u();
         Connection.C(firewallHost);
-        Connection.j(BoolParser.ToInt(Config.HY("firewall_port")));
+        Connection.j(BoolParser.ToInt(Config.GetInput("firewall_port")));
 
-        string firewallUser = Config.HY("firewall_user");
+        string firewallUser = Config.GetInput("firewall_user");
         if(!ErrorContext.fY(firewallUser)) {
           Connection.g(firewallUser);
-          Connection.F(Config.HY("firewall_password"));
+          Connection.F(Config.GetInput("firewall_password"));
         }
 
-        String firewallType = Config.HY("firewall_type");
+        String firewallType = Config.GetInput("firewall_type");
         if(StringHelper.EqualsIgnoreCase(firewallType,"none")) { Connection.v(0);
         } else if(StringHelper.EqualsIgnoreCase(firewallType,"tunnel")) { Connection.v(1);
         } else if(StringHelper.EqualsIgnoreCase(firewallType,"socks4")) { Connection.v(2);
@@ -129,15 +129,15 @@ namespace GoogleSheets {
       }
 
       // Set user-defined internal configs, if any were specified
-      if(Config.Ha("internalconfig") > 0) {
+      if(Config.GetInputCount("internalconfig") > 0) {
         int configCount = Config.GetInputItem().HG("internalconfig");
         for(int confx = 0; confx < configCount; confx++) {
-          Connection.AT(Config.aS("internalconfig", confx));
+          Connection.AT(Config.GetInput("internalconfig", confx));
         }
       }
 
       // Set whether or not we use keep-alive for HTTP connections.
-      Connection.AT("KeepAlive=" + Config.HY("UseHTTPKeepAlive"));
+      Connection.AT("KeepAlive=" + Config.GetInput("UseHTTPKeepAlive"));
     }
 
     /*********************************************************************************
@@ -148,14 +148,14 @@ namespace GoogleSheets {
       // that needs to get logged.
       Connection.AT("TransferredRequest=On");
 
-      String logfile = ErrorContext.YI(Config.HY("logfile"),"");
+      String logfile = ErrorContext.YI(Config.GetInput("logfile"),"");
       if(!ErrorContext.fY(logfile)) {
         LogWriter.ForFile(logfile).WriteFormat(2, "[Request] {0}", req);
       }
     }
 
     protected internal void LogResponse() {
-      String logfile = ErrorContext.YI(Config.HY("logfile"),"");
+      String logfile = ErrorContext.YI(Config.GetInput("logfile"),"");
       if(!ErrorContext.fY(logfile)) {
         LogWriter.ForFile(logfile).WriteFormat(2, 
           "[Response] {0}", 
@@ -205,7 +205,7 @@ namespace GoogleSheets {
       Config.ar("TeamDriveId",    Connection.AR(x));
 
       if(folder && 
-         !ErrorContext.Ys(Config.HY("skipChildren"), false)
+         !ErrorContext.Ys(Config.GetInput("skipChildren"), false)
       ) {
         while(true) {
           Connection.g();
@@ -343,7 +343,7 @@ namespace GoogleSheets {
 
       Connection.y();
 
-      string role  = ErrorContext.YI(context.HY("Role"),"");
+      string role  = ErrorContext.YI(context.GetInput("Role"),"");
       if(StringHelper.EqualsIgnoreCase(role,"READER")) {
         Connection.p(itemIndex, 0);
       } else if(StringHelper.EqualsIgnoreCase(role,"WRITER")) {
@@ -358,11 +358,11 @@ namespace GoogleSheets {
       }
 
       bool discover = false;
-      if(!ErrorContext.fY(context.HY("AllowFileDiscovery"))) {
-        discover = ErrorContext.YP(context.HY("AllowFileDiscovery"), "true");
+      if(!ErrorContext.fY(context.GetInput("AllowFileDiscovery"))) {
+        discover = ErrorContext.YP(context.GetInput("AllowFileDiscovery"), "true");
       }
 
-      string ptype = ErrorContext.YI(context.HY("Type"), "");
+      string ptype = ErrorContext.YI(context.GetInput("Type"), "");
       if(StringHelper.EqualsIgnoreCase(ptype,"USER")) {
         Connection.v(itemIndex, 0);
       } else if(StringHelper.EqualsIgnoreCase(ptype,"GROUP")) {
@@ -375,11 +375,11 @@ namespace GoogleSheets {
         Connection.y(itemIndex, discover);
       }
 
-      if(!ErrorContext.fY(context.HY("EmailAddress"))) {
-        Connection.L(itemIndex, context.HY("EmailAddress"));
+      if(!ErrorContext.fY(context.GetInput("EmailAddress"))) {
+        Connection.L(itemIndex, context.GetInput("EmailAddress"));
       }
-      if(!ErrorContext.fY(context.HY("Domain"))) {
-        Connection.d(itemIndex, context.HY("Domain"));
+      if(!ErrorContext.fY(context.GetInput("Domain"))) {
+        Connection.d(itemIndex, context.GetInput("Domain"));
       }
 
       String id = "";
@@ -425,7 +425,7 @@ namespace GoogleSheets {
       String id = "";
       try {
         LogRequest("AddTeamDrive");
-        id = Connection.yT(context.HY("Name"), ErrorContext.t());
+        id = Connection.yT(context.GetInput("Name"), ErrorContext.t());
       } finally {
         this.LogResponse();
       }
@@ -468,20 +468,20 @@ namespace GoogleSheets {
       Connection.n();
       Connection.AT("IncludeFolderProperties=true");
 
-      if(!ErrorContext.fY(context.HY("Description"))) {
-        Connection.O(itemIndex, context.HY("Description"));
+      if(!ErrorContext.fY(context.GetInput("Description"))) {
+        Connection.O(itemIndex, context.GetInput("Description"));
       }
-      Connection.yd(itemIndex, ErrorContext.Ys(context.HY("Starred"), false));
+      Connection.yd(itemIndex, ErrorContext.Ys(context.GetInput("Starred"), false));
 
       String parentIds = "";
-      if(!ErrorContext.fY(context.HY("ParentIds"))) {
-        parentIds = context.HY("ParentIds");
+      if(!ErrorContext.fY(context.GetInput("ParentIds"))) {
+        parentIds = context.GetInput("ParentIds");
       }
 
       string newId = "";
       try {
         LogRequest("CreateFolder");
-        newId = Connection.yw(context.HY("Name"), parentIds);
+        newId = Connection.yw(context.GetInput("Name"), parentIds);
       } finally {
         this.LogResponse();
       }
@@ -529,21 +529,21 @@ namespace GoogleSheets {
 
       Connection.n();
 
-      if(!ErrorContext.fY(context.HY("Description"))) {
-        Connection.O(itemIndex, context.HY("Description"));
+      if(!ErrorContext.fY(context.GetInput("Description"))) {
+        Connection.O(itemIndex, context.GetInput("Description"));
       }
-      Connection.yd(itemIndex, ErrorContext.Ys(context.HY("Starred"), false));
-      Connection.C(itemIndex, ErrorContext.Ys(context.HY("Restricted"), false));
+      Connection.yd(itemIndex, ErrorContext.Ys(context.GetInput("Starred"), false));
+      Connection.C(itemIndex, ErrorContext.Ys(context.GetInput("Restricted"), false));
 
-      if(!ErrorContext.fY(context.HY("Parents"))) {
-        Connection.yJ(itemIndex, context.HY("Parents"));
+      if(!ErrorContext.fY(context.GetInput("Parents"))) {
+        Connection.yJ(itemIndex, context.GetInput("Parents"));
       }
 
       string newId = "";
       try {
         LogRequest("CreateSpreadsheet");
         newId = Connection.yL( 
-                 context.HY("Title"),
+                 context.GetInput("Title"),
                  "application/vnd.google-apps.spreadsheet"
                 );
       } finally {
@@ -585,7 +585,7 @@ namespace GoogleSheets {
       Configure(context); // Initialize the session
 
       Connection.y();
-      Connection.F(itemIndex, context.HY("PermissionId"));
+      Connection.F(itemIndex, context.GetInput("PermissionId"));
       try {
         LogRequest("DeletePermission");
         Connection.E(itemIndex, 3);
@@ -655,7 +655,7 @@ namespace GoogleSheets {
 
       try {
         LogRequest("DeleteTeamDrive");
-        Connection.Aj(context.HY("Id"));
+        Connection.Aj(context.GetInput("Id"));
       } finally {
         this.LogResponse();
       }
@@ -682,21 +682,21 @@ namespace GoogleSheets {
     public void Execute(IRequestContext context) {
       Configure(context); // Initialize the session
 
-      Connection.q(ErrorContext.YI(context.HY("localfile"), null));
-      Connection.u(ErrorContext.Ys(context.HY("Overwrite"), false));
+      Connection.q(ErrorContext.YI(context.GetInput("localfile"), null));
+      Connection.u(ErrorContext.Ys(context.GetInput("Overwrite"), false));
 
       try {
         LogRequest("DownloadFile");
 
-        Connection.yx(this.ResourceId, ErrorContext.YI(context.HY("FileFormat"),""));
+        Connection.yx(this.ResourceId, ErrorContext.YI(context.GetInput("FileFormat"),""));
       } finally {
         this.LogResponse();
       }
 
       if(Connection.E().Length > 0) {
-        if(context.HY("Encoding").Equals("NONE")) {
+        if(context.GetInput("Encoding").Equals("NONE")) {
           context.ar("FileData", ErrorContext.aQ(Connection.E()));
-        } else if(context.HY("Encoding").Equals("BASE64")) {
+        } else if(context.GetInput("Encoding").Equals("BASE64")) {
           context.ar("FileData", ErrorContext.aU(Connection.E()));
         }
       }
@@ -713,26 +713,26 @@ namespace GoogleSheets {
     public void Execute(IRequestContext context) {
       Configure(context); // Initialize the session
 
-      string localFile = ErrorContext.YI(context.HY("LocalFile"), "");
-      string fileData = ErrorContext.YI(context.HY("FileData"), "");
+      string localFile = ErrorContext.YI(context.GetInput("LocalFile"), "");
+      string fileData = ErrorContext.YI(context.GetInput("FileData"), "");
       if(ErrorContext.fY(localFile) && ErrorContext.fY(fileData)) {
         throw DriveException.Create("Google Drive Exception", "You must specify either the LocalFile path or FileData.");
       }
       SetContent(Connection, context);
 
       Connection.n();
-      if(!ErrorContext.fY(context.HY("Description"))) {
-        Connection.O(itemIndex, context.HY("Description"));
+      if(!ErrorContext.fY(context.GetInput("Description"))) {
+        Connection.O(itemIndex, context.GetInput("Description"));
       }
-      Connection.yd(itemIndex, ErrorContext.Ys(context.HY("Starred"), false));
-      if(!ErrorContext.fY(context.HY("ParentIds"))) {
-        Connection.yJ(itemIndex, context.HY("ParentIds"));
+      Connection.yd(itemIndex, ErrorContext.Ys(context.GetInput("Starred"), false));
+      if(!ErrorContext.fY(context.GetInput("ParentIds"))) {
+        Connection.yJ(itemIndex, context.GetInput("ParentIds"));
       }
 
       string newId = "";
       try {
         LogRequest("UploadFile");
-        newId = Connection.yL(context.HY("Name"), context.HY("MIMEType"));
+        newId = Connection.yL(context.GetInput("Name"), context.GetInput("MIMEType"));
       } finally {
         this.LogResponse();
       }
@@ -748,10 +748,10 @@ namespace GoogleSheets {
 
     /* The content to upload: the LocalFile, else the FileData in its Encoding (NONE or BASE64). */
     internal static void SetContent(HttpConnection connection, IRequestContext context) {
-      if(!ErrorContext.fY(context.HY("LocalFile"))) {
-        connection.q(context.HY("LocalFile"));
-      } else if(!ErrorContext.fY(context.HY("FileData"))) {
-        connection.E(StringHelper.EqualsIgnoreCase(context.HY("Encoding"), "NONE") ? TextCodec.RK(context.HY("FileData")) : TextCodec.DecodeBase64(context.HY("FileData")));
+      if(!ErrorContext.fY(context.GetInput("LocalFile"))) {
+        connection.q(context.GetInput("LocalFile"));
+      } else if(!ErrorContext.fY(context.GetInput("FileData"))) {
+        connection.E(StringHelper.EqualsIgnoreCase(context.GetInput("Encoding"), "NONE") ? TextCodec.RK(context.GetInput("FileData")) : TextCodec.DecodeBase64(context.GetInput("FileData")));
       }
     }
   }
@@ -765,15 +765,15 @@ namespace GoogleSheets {
 
       UploadFileOperation.SetContent(Connection, context);
       Connection.n();
-      if(!ErrorContext.fY(context.HY("Description"))) {
-        Connection.O(itemIndex, context.HY("Description"));
+      if(!ErrorContext.fY(context.GetInput("Description"))) {
+        Connection.O(itemIndex, context.GetInput("Description"));
       }
-      Connection.yd(itemIndex, ErrorContext.Ys(context.HY("Starred"), false));
+      Connection.yd(itemIndex, ErrorContext.Ys(context.GetInput("Starred"), false));
 
       string id = "";
       try {
         LogRequest("UpdateResource");
-        id = Connection.yZ(this.ResourceId, context.HY("Name"), context.HY("MIMEType"));
+        id = Connection.yZ(this.ResourceId, context.GetInput("Name"), context.GetInput("MIMEType"));
       } finally {
         this.LogResponse();
       }
@@ -827,12 +827,12 @@ namespace GoogleSheets {
     public void Execute(IRequestContext context) {
       Configure(context); // Initialize the session
 
-      if(!ErrorContext.fY(context.HY("NextPageToken"))) {
-        Connection.m(context.HY("NextPageToken"));
+      if(!ErrorContext.fY(context.GetInput("NextPageToken"))) {
+        Connection.m(context.GetInput("NextPageToken"));
       }
 
-      int limit = ErrorContext.YD(context.HY("Limit"), -1);
-      int resultsSoFar = ErrorContext.YD(context.HY("ResultsSoFar"), 0);
+      int limit = ErrorContext.YD(context.GetInput("Limit"), -1);
+      int resultsSoFar = ErrorContext.YD(context.GetInput("ResultsSoFar"), 0);
       Connection.yU("pageSize", "" + (0 < limit && limit < 100 ? limit : 100));
 
       try {
@@ -883,7 +883,7 @@ namespace GoogleSheets {
         context.ar("AllowFileDiscovery",allow);
 
         if(x + 1 == Connection.m() && !ErrorContext.fY(nextPageToken) && 
-           !ErrorContext.YP(nextPageToken, context.HY("OldPageToken"))
+           !ErrorContext.YP(nextPageToken, context.GetInput("OldPageToken"))
         ) {
           context.ar("NextPageToken",  nextPageToken);
           context.ar("ResultsSoFar",   (resultsSoFar).ToString());
@@ -912,40 +912,40 @@ namespace GoogleSheets {
     public void Execute(IRequestContext context) {
       Configure(context); // Initialize the session
 
-      if(!ErrorContext.fY(context.HY("IncludeFiles"))) {
-        Connection.AT("IncludeFiles=" + context.HY("IncludeFiles"));
+      if(!ErrorContext.fY(context.GetInput("IncludeFiles"))) {
+        Connection.AT("IncludeFiles=" + context.GetInput("IncludeFiles"));
       }
 
-      if(!ErrorContext.fY(context.HY("NextPageToken"))) {
-        Connection.Rj(context.HY("NextPageToken"));
+      if(!ErrorContext.fY(context.GetInput("NextPageToken"))) {
+        Connection.Rj(context.GetInput("NextPageToken"));
       }
 
-      if(!ErrorContext.fY(context.HY("Query"))) {
-        Connection.yU("q", context.HY("Query"));
+      if(!ErrorContext.fY(context.GetInput("Query"))) {
+        Connection.yU("q", context.GetInput("Query"));
       }
 
-      if(!ErrorContext.fY(context.HY("OrderBy"))) {
-        Connection.yU("orderBy", context.HY("OrderBy"));
+      if(!ErrorContext.fY(context.GetInput("OrderBy"))) {
+        Connection.yU("orderBy", context.GetInput("OrderBy"));
       }
 
       if(TeamDriveSupport) {
         Connection.yU("includeTeamDriveItems", "true");
-        if(!ErrorContext.fY(context.HY("TeamDriveId"))) {
+        if(!ErrorContext.fY(context.GetInput("TeamDriveId"))) {
           Connection.yU("corpora", "teamDrive");
-          Connection.yU("teamDriveId", context.HY("TeamDriveId"));
+          Connection.yU("teamDriveId", context.GetInput("TeamDriveId"));
         } else {
           Connection.yU("corpora", "user,allTeamDrives");
         }
       }
 
-      int limit = ErrorContext.YD(context.HY("Limit"), -1);
-      int resultsSoFar = ErrorContext.YD(context.HY("ResultsSoFar"), 0);
+      int limit = ErrorContext.YD(context.GetInput("Limit"), -1);
+      int resultsSoFar = ErrorContext.YD(context.GetInput("ResultsSoFar"), 0);
       Connection.yU("pageSize", "" + (0 < limit && limit < 1000 ? limit : 1000));
 
       try {
         LogRequest("ListResources");
-        if(!ErrorContext.fY(context.HY("Id"))) {
-          Connection.AS(context.HY("Id"));
+        if(!ErrorContext.fY(context.GetInput("Id"))) {
+          Connection.AS(context.GetInput("Id"));
         } else {
           Connection.s();
         }
@@ -964,7 +964,7 @@ namespace GoogleSheets {
         WriteFileMetadata(x); // Add resource to table
 
         if(x + 1 == Connection.q() && (!(resultsSoFar >= limit && limit != -1)) && !ErrorContext.fY(nextPageToken) && 
-           !ErrorContext.YP(nextPageToken, context.HY("OldPageToken"))
+           !ErrorContext.YP(nextPageToken, context.GetInput("OldPageToken"))
         ) {
           context.ar("NextPageToken",  nextPageToken);
           context.ar("ResultsSoFar",   (resultsSoFar).ToString());
@@ -993,24 +993,24 @@ namespace GoogleSheets {
     public void Execute(IRequestContext context) {
       Configure(context); // Initialize the session
 
-      if(!ErrorContext.fY(context.HY("NextPageToken"))) {
-        Connection.Ao(context.HY("NextPageToken"));
+      if(!ErrorContext.fY(context.GetInput("NextPageToken"))) {
+        Connection.Ao(context.GetInput("NextPageToken"));
       }
 
-      if(!ErrorContext.fY(context.HY("Query"))) {
-        Connection.yU("q", context.HY("Query"));
+      if(!ErrorContext.fY(context.GetInput("Query"))) {
+        Connection.yU("q", context.GetInput("Query"));
       }
 
-      if(!ErrorContext.fY(context.HY("OrderBy"))) {
-        Connection.yU("orderBy", context.HY("OrderBy"));
+      if(!ErrorContext.fY(context.GetInput("OrderBy"))) {
+        Connection.yU("orderBy", context.GetInput("OrderBy"));
       }
 
-      if(!ErrorContext.fY(context.HY("DomainAdminAccess"))) {
-        Connection.yU("useDomainAdminAccess", context.HY("DomainAdminAccess"));
+      if(!ErrorContext.fY(context.GetInput("DomainAdminAccess"))) {
+        Connection.yU("useDomainAdminAccess", context.GetInput("DomainAdminAccess"));
       }
 
-      int limit = ErrorContext.YD(context.HY("Limit"), -1);
-      int resultsSoFar = ErrorContext.YD(context.HY("ResultsSoFar"), 0);
+      int limit = ErrorContext.YD(context.GetInput("Limit"), -1);
+      int resultsSoFar = ErrorContext.YD(context.GetInput("ResultsSoFar"), 0);
       Connection.yU("pageSize", "" + (0 < limit && limit < 100 ? limit : 100));
 
       try {
@@ -1029,7 +1029,7 @@ namespace GoogleSheets {
         if(x + 1 == Connection.B() && 
            (!(resultsSoFar >= limit && limit != -1)) && 
            !ErrorContext.fY(nextPageToken) && 
-           !ErrorContext.YP(nextPageToken, context.HY("OldPageToken"))
+           !ErrorContext.YP(nextPageToken, context.GetInput("OldPageToken"))
         ) {
           context.ar("NextPageToken",  nextPageToken);
           context.ar("ResultsSoFar",   (resultsSoFar).ToString());

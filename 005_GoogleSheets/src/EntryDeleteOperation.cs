@@ -12,21 +12,21 @@ namespace GoogleSheets
 			}
 			this.agt = context;
 
-			string authToken = this.GetAuthToken(context, context.HY("service"));
+			string authToken = this.GetAuthToken(context, context.GetInput("service"));
 			string response = null;
 			try
 			{
 				ObjectMap headers = new ObjectMap();
-				if (!ErrorContext.fY(context.HY("etag")))
+				if (!ErrorContext.fY(context.GetInput("etag")))
 				{
-					headers.p("If-Match", context.HY("etag"));
+					headers.p("If-Match", context.GetInput("etag"));
 				}
 				else
 				{
 					headers.p("If-Match", "*");
 				}
 				// Without an etag the header "*" deletes whatever version is stored.
-				response = this.SendRequestWithHeaders(GoogleServiceBase.DeleteAction, "", authToken, context.HY("editlink"), headers);
+				response = this.SendRequestWithHeaders(GoogleServiceBase.DeleteAction, "", authToken, context.GetInput("editlink"), headers);
 			}
 			catch (ApiException ex)
 			{

@@ -12,14 +12,14 @@ namespace GoogleSheets
 			}
 			this.agt = context;
 
-			string authToken = this.GetAuthToken(context, context.HY("service"));
-			string url = context.HY("url");
+			string authToken = this.GetAuthToken(context, context.GetInput("service"));
+			string url = context.GetInput("url");
 			string entry = "";
 			// A raw entry supplied by the caller takes precedence, and all the separate entry
 			// inputs are then ignored.
-			if (!ErrorContext.fY(context.HY("entry")))
+			if (!ErrorContext.fY(context.GetInput("entry")))
 			{
-				entry = context.HY("entry");
+				entry = context.GetInput("entry");
 			}
 			else
 			{
@@ -49,12 +49,12 @@ namespace GoogleSheets
 		public string BuildEntryXml(IRequestContext context)
 		{
 			TextBuilder builder = new TextBuilder();
-			string title = context.HY("title");
-			string subtitle = context.HY("subtitle");
-			string content = context.HY("content");
-			string contentType = context.HY("contenttype");
-			string authorName = context.HY("authorname");
-			string authorEmail = context.HY("authoremail");
+			string title = context.GetInput("title");
+			string subtitle = context.GetInput("subtitle");
+			string content = context.GetInput("content");
+			string contentType = context.GetInput("contenttype");
+			string authorName = context.GetInput("authorname");
+			string authorEmail = context.GetInput("authoremail");
 			builder.bH("<?xml version='1.0' encoding='utf-8'?>");
 			builder.bH("<entry xmlns='http://www.w3.org/2005/Atom'>");
 			if (!ErrorContext.fY(title))

@@ -12,12 +12,12 @@ namespace GoogleSheets
 			}
 			this.agt = context;
 
-			string authToken = this.GetAuthToken(context, context.HY("service"));
-			string url = context.HY("url");
+			string authToken = this.GetAuthToken(context, context.GetInput("service"));
+			string url = context.GetInput("url");
 			string response = null;
 			// The query is passed through fV before being appended. With no query the URL ends in
 			// a bare "?".
-			string query = (ErrorContext.fY(context.HY("query")) ? "" : ErrorContext.fV(context.HY("query")));
+			string query = (ErrorContext.fY(context.GetInput("query")) ? "" : ErrorContext.fV(context.GetInput("query")));
 			try
 			{
 				response = this.SendRequest(GoogleServiceBase.GetAction, "", authToken, url + "?" + query);

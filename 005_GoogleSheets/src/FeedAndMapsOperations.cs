@@ -51,16 +51,16 @@ namespace GoogleSheets
 			this.agt = currentOperationState;
 
             // The 'service' input picks which Google service the token is requested for.
-            serviceKey = this.GetAuthToken(currentOperationState, currentOperationState.HY("service")); 
+            serviceKey = this.GetAuthToken(currentOperationState, currentOperationState.GetInput("service")); 
 
             keyValuePairList = null;
             insertURL = null;
             // A non-empty 'entry' input is sent as the request body unchanged, and the title,
             // content and subtitle inputs are then ignored.
-            doorExpression = ErrorContext.fY(currentOperationState.HY("entry"));
+            doorExpression = ErrorContext.fY(currentOperationState.GetInput("entry"));
 			if (!doorExpression)
 			{
-				keyValuePairList = currentOperationState.HY("entry");
+				keyValuePairList = currentOperationState.GetInput("entry");
 			}
 			else
 			{
@@ -68,7 +68,7 @@ namespace GoogleSheets
 				try
 				{
 					insertURL = this.SendRequest(GoogleServiceBase.GetAction, null, 
-						serviceKey, currentOperationState.HY("editlink"));
+						serviceKey, currentOperationState.GetInput("editlink"));
 				}
 				catch (ApiException e)
 				{
@@ -105,7 +105,7 @@ namespace GoogleSheets
                     {
                         // An empty input keeps the current value, so a field can be left out
                         // without being cleared.
-                        doorExpression = ErrorContext.fY(currentOperationState.HY("content"));
+                        doorExpression = ErrorContext.fY(currentOperationState.GetInput("content"));
                         if (!doorExpression)
                         {
                             // The text inside this element is matched by a plain string Replace on
@@ -113,7 +113,7 @@ namespace GoogleSheets
                             // followed by the closing tag is replaced, and an element whose old
                             // text differs from its serialized form will not be found.
                             insertURL = insertURL.Replace(links.oH(i) + "</content>", 
-                                ErrorContext.fD(currentOperationState.HY("content")) + "</content>");
+                                ErrorContext.fD(currentOperationState.GetInput("content")) + "</content>");
                         }
                     }
                     else
@@ -121,14 +121,14 @@ namespace GoogleSheets
                         doorExpression = links.oi(i).ToLower().Equals("title");
                         if (doorExpression)
                         {
-                            doorExpression = ErrorContext.fY(currentOperationState.HY("title"));
+                            doorExpression = ErrorContext.fY(currentOperationState.GetInput("title"));
                             if (!doorExpression)
                             {
                                 // Same rule as for content: the old title text plus its closing
                                 // tag is swapped for the new value, and an empty title input
                                 // leaves the entry untouched.
                                 insertURL = insertURL.Replace(links.oH(i) + "</title>", 
-                                    ErrorContext.fD(currentOperationState.HY("title")) + "</title>");
+                                    ErrorContext.fD(currentOperationState.GetInput("title")) + "</title>");
                             }
                         }
                         else
@@ -136,11 +136,11 @@ namespace GoogleSheets
                             doorExpression = links.oi(i).ToLower().Equals("subtitle");
                             if (doorExpression)
                             {
-                                doorExpression = ErrorContext.fY(currentOperationState.HY("subtitle"));
+                                doorExpression = ErrorContext.fY(currentOperationState.GetInput("subtitle"));
                                 if (!doorExpression)
                                 {
                                     insertURL = insertURL.Replace(links.oH(i) + "</subtitle>", 
-                                       ErrorContext.fD(currentOperationState.HY("subtitle")) + "</subtitle>");   
+                                       ErrorContext.fD(currentOperationState.GetInput("subtitle")) + "</subtitle>");   
                                 }
                             }
                         }
@@ -154,7 +154,7 @@ namespace GoogleSheets
 			try
 			{
 				insertURL = this.SendRequest(GoogleServiceBase.UpdateAction, keyValuePairList, 
-					serviceKey, currentOperationState.HY("editlink"));
+					serviceKey, currentOperationState.GetInput("editlink"));
 			}
 			catch (ApiException e)
 			{
@@ -298,37 +298,37 @@ namespace GoogleSheets
             serviceUrl.bH("http://maps.googleapis.com/maps/api/directions/xml?sensor=false");
 
 			//Required
-			condition = ErrorContext.fY(currentOperationState.HY("origin")) || ErrorContext.fY(currentOperationState.HY("destination"));
+			condition = ErrorContext.fY(currentOperationState.GetInput("origin")) || ErrorContext.fY(currentOperationState.GetInput("destination"));
 			if (!condition)
 			{
 				serviceUrl.bH("&origin=");
-				serviceUrl.bH(ErrorContext.fV(currentOperationState.HY("origin")));
+				serviceUrl.bH(ErrorContext.fV(currentOperationState.GetInput("origin")));
 				serviceUrl.bH("&destination=");
-				serviceUrl.bH(ErrorContext.fV(currentOperationState.HY("destination")));
+				serviceUrl.bH(ErrorContext.fV(currentOperationState.GetInput("destination")));
 			}
 			else
 				throw ApiErrorFactory.Create("DirectionsException", "The origins and the destinations must be specified.", new object[0]);
 			
 			//Optional
-			mode = currentOperationState.HY("mode");
+			mode = currentOperationState.GetInput("mode");
 			condition = ErrorContext.fY(mode);
 			if (!condition)
 			{
 				serviceUrl.bH("&mode=");
 				// The value sent is lower-cased, while the row's travel_mode keeps the value as
 				// given; when mode is empty, travel_mode reports DRIVING.
-				serviceUrl.bH(ErrorContext.fV(currentOperationState.HY("mode").ToLower()));
+				serviceUrl.bH(ErrorContext.fV(currentOperationState.GetInput("mode").ToLower()));
 			}
 			else
 				mode = "DRIVING";
             
-			condition = ErrorContext.fY(currentOperationState.HY("waypoints"));
+			condition = ErrorContext.fY(currentOperationState.GetInput("waypoints"));
 			if(!condition)
 			{
 				serviceUrl.bH("&waypoints=");
 				// Only the exact lower-case string "true" turns optimisation on; "True" or "yes"
 				// leave the waypoints in the given order.
-				condition = ErrorContext.fY(currentOperationState.HY("waypoints_optimize")) || !currentOperationState.HY("waypoints_optimize").Equals("true");
+				condition = ErrorContext.fY(currentOperationState.GetInput("waypoints_optimize")) || !currentOperationState.GetInput("waypoints_optimize").Equals("true");
 				if(!condition)
 				{
 					// The optimize prefix must come first in the waypoints value, before the
@@ -337,42 +337,42 @@ namespace GoogleSheets
 				}
 				// The waypoints list is lower-cased and then escaped, so the pipe separators are
 				// escaped along with the addresses.
-				serviceUrl.bH(ErrorContext.fV(currentOperationState.HY("waypoints").ToLower()));
+				serviceUrl.bH(ErrorContext.fV(currentOperationState.GetInput("waypoints").ToLower()));
 			}    
 			
-            condition = ErrorContext.fY(currentOperationState.HY("alternatives"));
+            condition = ErrorContext.fY(currentOperationState.GetInput("alternatives"));
 			if (!condition)
 			{
 				serviceUrl.bH("&alternatives=");
-				serviceUrl.bH(ErrorContext.fV(currentOperationState.HY("alternatives").ToLower()));
+				serviceUrl.bH(ErrorContext.fV(currentOperationState.GetInput("alternatives").ToLower()));
 			}
 			
-            condition = ErrorContext.fY(currentOperationState.HY("avoid"));
+            condition = ErrorContext.fY(currentOperationState.GetInput("avoid"));
 			if (!condition)
 			{
 				serviceUrl.bH("&avoid=");
-				serviceUrl.bH(ErrorContext.fV(currentOperationState.HY("avoid").ToLower()));
+				serviceUrl.bH(ErrorContext.fV(currentOperationState.GetInput("avoid").ToLower()));
 			}
            
-			condition = ErrorContext.fY(currentOperationState.HY("units"));
+			condition = ErrorContext.fY(currentOperationState.GetInput("units"));
 			if (!condition)
 			{
 				serviceUrl.bH("&units=");
-				serviceUrl.bH(ErrorContext.fV(currentOperationState.HY("units").ToLower()));
+				serviceUrl.bH(ErrorContext.fV(currentOperationState.GetInput("units").ToLower()));
 			}
             
-			condition = ErrorContext.fY(currentOperationState.HY("region"));
+			condition = ErrorContext.fY(currentOperationState.GetInput("region"));
 			if (!condition)
 			{
 				serviceUrl.bH("&region=");
-				serviceUrl.bH(ErrorContext.fV(currentOperationState.HY("region").ToLower()));
+				serviceUrl.bH(ErrorContext.fV(currentOperationState.GetInput("region").ToLower()));
 			}
 			
-			condition = ErrorContext.fY(currentOperationState.HY("language"));
+			condition = ErrorContext.fY(currentOperationState.GetInput("language"));
 			if (!condition)
 			{
 				serviceUrl.bH("&language=");
-				serviceUrl.bH(ErrorContext.fV(currentOperationState.HY("language").ToLower()));
+				serviceUrl.bH(ErrorContext.fV(currentOperationState.GetInput("language").ToLower()));
 			}
 
             response = new HttpClientSettings(currentOperationState.GetInputItem());
@@ -589,47 +589,47 @@ namespace GoogleSheets
             serviceUrl.bH("http://maps.googleapis.com/maps/api/distancematrix/xml?sensor=false");
 			
 			//Required
-			condition = ErrorContext.fY(currentOperationState.HY("origins")) || ErrorContext.fY(currentOperationState.HY("destinations"));
+			condition = ErrorContext.fY(currentOperationState.GetInput("origins")) || ErrorContext.fY(currentOperationState.GetInput("destinations"));
 			if (!condition)
 			{
 				serviceUrl.bH("&origins=");
-				serviceUrl.bH(ErrorContext.fV(currentOperationState.HY("origins")));
+				serviceUrl.bH(ErrorContext.fV(currentOperationState.GetInput("origins")));
 				serviceUrl.bH("&destinations=");
-				serviceUrl.bH(ErrorContext.fV(currentOperationState.HY("destinations")));
+				serviceUrl.bH(ErrorContext.fV(currentOperationState.GetInput("destinations")));
 			}
 			else
 				throw ApiErrorFactory.Create("DistanceException", "The origins and the destinations must be specified.", new object[0]);
 
 			//Optional
-            mode = currentOperationState.HY("mode");
+            mode = currentOperationState.GetInput("mode");
 			condition = ErrorContext.fY(mode);
 			if (!condition)
 			{
                 serviceUrl.bH("&mode=");
                 // Unlike the avoid, units and language values below, mode is lower-cased before
                 // sending.
-                serviceUrl.bH(ErrorContext.fV(currentOperationState.HY("mode").ToLower()));
+                serviceUrl.bH(ErrorContext.fV(currentOperationState.GetInput("mode").ToLower()));
 			}
             
-            condition = ErrorContext.fY(currentOperationState.HY("avoid"));
+            condition = ErrorContext.fY(currentOperationState.GetInput("avoid"));
 			if (!condition)
 			{
                 serviceUrl.bH("&avoid=");
-                serviceUrl.bH(ErrorContext.fV(currentOperationState.HY("avoid")));
+                serviceUrl.bH(ErrorContext.fV(currentOperationState.GetInput("avoid")));
 			}
 
-            condition = ErrorContext.fY(currentOperationState.HY("units"));
+            condition = ErrorContext.fY(currentOperationState.GetInput("units"));
 			if (!condition)
 			{
                 serviceUrl.bH("&units=");
-                serviceUrl.bH(ErrorContext.fV(currentOperationState.HY("units")));
+                serviceUrl.bH(ErrorContext.fV(currentOperationState.GetInput("units")));
 			}
             
-			condition = ErrorContext.fY(currentOperationState.HY("language"));
+			condition = ErrorContext.fY(currentOperationState.GetInput("language"));
 			if (!condition)
 			{
                 serviceUrl.bH("&language=");
-                serviceUrl.bH(ErrorContext.fV(currentOperationState.HY("language")));
+                serviceUrl.bH(ErrorContext.fV(currentOperationState.GetInput("language")));
 			}
             
             response.bJ(serviceUrl.ToString());
@@ -762,12 +762,12 @@ namespace GoogleSheets
             bool doorExpression = false;
             string key;
             string id;
-            doorExpression = ErrorContext.fY(currentOperationState.HY("id"));
+            doorExpression = ErrorContext.fY(currentOperationState.GetInput("id"));
             // A given id takes priority and no request is made: only the part after the last '/'
             // is kept and passed to the helper, so a full URL and a bare id both work.
             if (!doorExpression)
             {
-                id = currentOperationState.HY("id");
+                id = currentOperationState.GetInput("id");
                 editlink = ErrorContext.fi(StringHelper.SubstringFrom(id, id.LastIndexOf("/") + 1));
                 return editlink;
             }

@@ -21,17 +21,17 @@ namespace GoogleSheets {
 
             ErrorContext.az(olEContext.GetInputItem(), ojDCxt, false);
 
-            string sSpreadsheetid = olEContext.HY("spreadsheetid"); 
+            string sSpreadsheetid = olEContext.GetInput("spreadsheetid"); 
             if (ErrorContext.fY(sSpreadsheetid)) {
                 throw new ApiException("500", "[{0}] parameter is required to perform this operation.", "SpreadsheetId");
             }
-            string sSheetid = olEContext.HY("Sheetid");
+            string sSheetid = olEContext.GetInput("Sheetid");
             // Zero is allowed here, although the message says greater than 0; only negative or
             // non-numeric ids are rejected.
             if (!ErrorContext.fY(sSheetid) && (ErrorContext.YD(sSheetid, -1) < 0)) {
                 throw new ApiException("500", "[{0}] parameter must be an integer greater than 0", "SheetId");
             }
-            string sRange = olEContext.HY("Range");
+            string sRange = olEContext.GetInput("Range");
             if (ErrorContext.fY(sRange)) {
                 throw new ApiException("500", "[{0}] parameter is required to perform this operation.", "Range");
             }
@@ -44,7 +44,7 @@ namespace GoogleSheets {
             string sEndRow = ErrorContext.fP(bcR.GetEndRowIndex());
             string sStartCol = ErrorContext.fP(bcR.GetStartColumnIndex() - 1);
             string sEndCol = ErrorContext.fP(bcR.GetEndColumnIndex());
-            string scolor = olEContext.HY("BackgroundColor");
+            string scolor = olEContext.GetInput("BackgroundColor");
             string backgroundBlue = "", backgroundGreen = "", backgroundRed = "";
             // The colour is "r,g,b" with each part from 0 to 255; fewer than three parts makes the
             // indexing throw.
@@ -53,9 +53,9 @@ namespace GoogleSheets {
                 backgroundGreen =  ToColorFraction(StringHelper.m(scolor, ",")[1]);
                 backgroundBlue = ToColorFraction(StringHelper.m(scolor, ",")[2]);                
             }
-            string sBold = olEContext.HY("Bold");
-            string sFontSize = olEContext.HY("FontSize");
-            string sFontFamily = olEContext.HY("FontFamily");
+            string sBold = olEContext.GetInput("Bold");
+            string sFontSize = olEContext.GetInput("FontSize");
+            string sFontFamily = olEContext.GetInput("FontFamily");
             BatchBuilder json = new BatchBuilder();
             json.h("/JSON/requests[0]/repeatCell/range/sheetId", sSheetid, CategoryCatalog<CategoryKind>.akf);
             json.h("/JSON/requests[0]/repeatCell/range/startRowIndex", sStartRow, CategoryCatalog<CategoryKind>.akf);

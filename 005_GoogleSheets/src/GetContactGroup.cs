@@ -18,7 +18,7 @@ namespace GoogleSheets
       agt=context;
       authToken=GetAuthToken(context,ContactsFeedClient.ContactsProjection);
      
-      string selfLink=context.HY("selflink");
+      string selfLink=context.GetInput("selflink");
 
       response=SendRequestWithVersion(GoogleServiceBase.GetAction,null,authToken,selfLink,"3.0");
       // An empty response means the link matched nothing, and is raised as an error instead of

@@ -25,7 +25,7 @@ namespace GoogleSheets
             this.agt = context;
 
             session = new TalkSession(this);
-            email = context.HY("email");
+            email = context.GetInput("email");
             
             // As in SendMessageOperation, a name without "@" gets "@gmail.com" added before login.
             flag = !(email.IndexOf('@') == -1);
@@ -34,7 +34,7 @@ namespace GoogleSheets
             }
 
             TalkOperationBase.ApplyConnectionSettings(context, session);
-            session.s(email, context.HY("password"));
+            session.s(email, context.GetInput("password"));
             // Must follow login; the loop below reads whatever contacts session.A() reports once
             // this returns.
             session.abn();

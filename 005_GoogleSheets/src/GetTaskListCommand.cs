@@ -20,7 +20,7 @@ namespace GoogleSheets
          
          String authToken = GetAuthToken(context, TasksApiBase.ServiceId);
          String url = TasksApiBase.TasksBaseUrl + "users/@me/lists/";
-         String id = context.HY("id");
+         String id = context.GetInput("id");
 
          // Input validation.
          if (ErrorContext.fY(id))

@@ -31,8 +31,8 @@ namespace GoogleSheets
             this.agt = context;
             authToken = this.GetAuthToken(context, TasksApiBase.ServiceId);
             url = TasksApiBase.TasksBaseUrl + "lists/";
-            taskListId = context.HY("tasklistid");
-            taskId = context.HY("taskid");
+            taskListId = context.GetInput("tasklistid");
+            taskId = context.GetInput("taskid");
             // Both ids are required, and are placed in the URL path unescaped.
             flag = !ErrorContext.fY(taskListId) && !ErrorContext.fY(taskId);
             if (!flag)

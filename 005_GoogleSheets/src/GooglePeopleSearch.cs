@@ -18,9 +18,9 @@ namespace GoogleSheets
 			// The query parameter is always appended first, so every later parameter can be joined
 			// with "&".
 			string url = GooglePlusServiceBase.p + "people/";
-			string query = context.HY("query");
+			string query = context.GetInput("query");
 			url = url + "?query=" + ErrorContext.fV(query);
-			string language = context.HY("language");
+			string language = context.GetInput("language");
 			// Optional parameters are appended only when the input is non-empty, so the service
 			// applies its own defaults otherwise.
 			flag = ErrorContext.fY(language);
@@ -28,13 +28,13 @@ namespace GoogleSheets
 			{
 				url = url + "&language=" + ErrorContext.fV(language);
 			}
-			string maxResults = context.HY("maxresults");
+			string maxResults = context.GetInput("maxresults");
 			flag = ErrorContext.fY(maxResults);
 			if (!flag)
 			{
 				url = url + "&maxResults=" + ErrorContext.fV(maxResults);
 			}
-			string pageToken = context.HY("pagetoken");
+			string pageToken = context.GetInput("pagetoken");
 			flag = ErrorContext.fY(pageToken);
 			if (!flag)
 			{

@@ -29,30 +29,30 @@ namespace GoogleSheets
 				string Gh = GooglePlusServiceBase.p + "activities";
 
 				// Search query
-				string serchquery = p.HY("query");
+				string serchquery = p.GetInput("query");
                 // The query goes in even when it is empty, so the "?" is always present and every
                 // later part can safely begin with "&".
                 Gh += "?query=" + ErrorContext.fV(serchquery);
 
 				// Restrict results to a specified language. Use any ISO 2-letter language code
-				string language = p.HY("language");
+				string language = p.GetInput("language");
                 if (!ErrorContext.fY(language))
 					Gh += "&language=" + ErrorContext.fV(language);
 				
                 // The maximum number of activities to include in the response
-				string maxresults = p.HY("maxresults");
+				string maxresults = p.GetInput("maxresults");
                 if (!ErrorContext.fY(maxresults))
 					Gh += "&maxResults=" + ErrorContext.fV(maxresults);
 				
                 // Specifies how to order search results (recent or best)
-				string orderby = p.HY("orderby");
+				string orderby = p.GetInput("orderby");
                 // Lower-cased because the description offers "recent" and "best" in lower case, so
                 // "Recent" is accepted as well.
                 if (!ErrorContext.fY(orderby))
 					Gh += "&orderBy=" + ErrorContext.fV(orderby.ToLower());
 				
                 // Token for specifying the next page in the list
-				string ytoken = p.HY("pagetoken");
+				string ytoken = p.GetInput("pagetoken");
                 if (!ErrorContext.fY(ytoken))
 					Gh += "&pageToken=" + ErrorContext.fV(ytoken);
 
@@ -329,7 +329,7 @@ namespace GoogleSheets
 				string Gh = GooglePlusServiceBase.p + "activities/";
 
 				// retrieve the Id of the activity to get comments for
-				string activityId = p.HY("activityid");
+				string activityId = p.GetInput("activityid");
                 if (ErrorContext.fY(activityId))
 					throw ApiErrorFactory.Create("PlusCommentListException", "The ActivityId parameter must be specified.", new object[0]);
 
@@ -338,18 +338,18 @@ namespace GoogleSheets
 				Gh += ErrorContext.fV(activityId) + "/comments?alt=json";
 				
                 // The maximum number of comments to include in the response
-				string maxresults = p.HY("maxresults");
+				string maxresults = p.GetInput("maxresults");
                 if (!ErrorContext.fY(maxresults))
 					Gh += "&maxResults=" + ErrorContext.fV(maxresults);
 				
                 // Specifies the order of the comments (ascending or descending)
-				string sortorder = p.HY("sortorder");
+				string sortorder = p.GetInput("sortorder");
                 // Lower-cased to match the listed values "ascending" and "descending".
                 if (!ErrorContext.fY(sortorder))
 					Gh += "&sortOrder=" + ErrorContext.fV(sortorder.ToLower());
 
 				// Token for specifying the next page in the list
-				string ytoken = p.HY("pagetoken");
+				string ytoken = p.GetInput("pagetoken");
                 if (!ErrorContext.fY(ytoken))
 					Gh += "&pageToken=" + ErrorContext.fV(ytoken);
 
@@ -519,7 +519,7 @@ namespace GoogleSheets
 				string Gh = GooglePlusServiceBase.p + "people/";
 
 				// retrieve the Id of the person to get users for
-				string userId = p.HY("userid");
+				string userId = p.GetInput("userid");
                 // The id forms the last part of the path, so an empty id is refused before any
                 // request is made.
                 if (ErrorContext.fY(userId))
@@ -527,7 +527,7 @@ namespace GoogleSheets
 
                 Gh += ErrorContext.fV(userId);
 				
-				string authToken = p.HY("authtoken");
+				string authToken = p.GetInput("authtoken");
                 // Only the exact lower-case value "me" triggers this check. Any other id can be
                 // sent without a token.
                 if (userId.Equals("me") && ErrorContext.fY(authToken))

@@ -9,7 +9,7 @@ internal class GoogleSheetsBase : GoogleServiceBase{
 
 protected internal string FindContentSource(IRequestContext context,string authToken){
 
-string name = context.HY("name");
+string name = context.GetInput("name");
 //http://stackoverflow.com/questions/3058076/how-to-get-all-libraries-by-google-doc-documents-list-feed
 string url = FeedsBaseUrl + "spreadsheets/private/full";
 string response = this.SendRequestWithVersion(GetAction, null, authToken, url, "3.0");
@@ -42,8 +42,8 @@ return worksheetUrl;
 
 protected internal string FindWorksheetEntry(IRequestContext context,string authToken,bool returnId){
 
-string feedUrl = ErrorContext.YI(context.HY("feedlink"),"");
-string id = context.HY("id");
+string feedUrl = ErrorContext.YI(context.GetInput("feedlink"),"");
+string id = context.GetInput("id");
 // A blank feedlink falls back to the spreadsheet id, then to a lookup by spreadsheet name; if that
 // also finds nothing, the empty result goes back so the caller can raise its own "not found" error.
 // Only DeleteWorksheet (returnId) takes id as a spreadsheet id; for the row operations it names a
@@ -53,7 +53,7 @@ if ( ErrorContext.fY(feedUrl)) { feedUrl = FindContentSource(context,authToken);
 
 string response = this.SendRequestWithVersion(GetAction, null, authToken, feedUrl, "3.0");
 string result = "";
-string sheetName = context.HY("sheetname");
+string sheetName = context.GetInput("sheetname");
 
 RssDataQuery query = new RssDataQuery(context, response);
 int count = query.CountPaths("/feed/entry");
@@ -74,12 +74,12 @@ return result;
 /// </summary>
 protected internal string LoadWorksheetInfo(IRequestContext context,string authToken){
 
-string feedUrl = ErrorContext.YI(context.HY("feedlink"),"");
+string feedUrl = ErrorContext.YI(context.GetInput("feedlink"),"");
 if ( ErrorContext.fY(feedUrl)) { feedUrl = FindContentSource(context,authToken); if ( ErrorContext.fY(feedUrl)) { return feedUrl;}}
 
 string response= this.SendRequestWithVersion(GetAction, null, authToken, feedUrl, "3.0");
 string cellsFeed = "";
-string sheetName = context.HY("sheetname");
+string sheetName = context.GetInput("sheetname");
 
 RssDataQuery query = new RssDataQuery(context, response);
 int count= query.CountPaths("/feed/entry");
@@ -97,7 +97,7 @@ return cellsFeed;
 
 protected internal string GetRowEditLink(IRequestContext context,string authToken){
 
-string id = context.HY("id");
+string id = context.GetInput("id");
 string listUrl = "";
 
 if ( ErrorContext.fY(id)) { listUrl = GetAuthToken(context,authToken);}
@@ -106,7 +106,7 @@ else { listUrl = id.Replace("/worksheets/", "/list/") + "/private/full"; }
 string editLink = "";
 // start-index is 1-based and max-results=1 asks for just that row, so at most one entry comes back
 // and its edit link is the row to act on. The row value is appended unencoded.
-listUrl = listUrl + "?start-index="+  context.HY("row") + "&max-results=1&orderby="; 
+listUrl = listUrl + "?start-index="+  context.GetInput("row") + "&max-results=1&orderby="; 
 string response = this.SendRequest(GetAction, null, authToken, listUrl);
 RssDataQuery query = new RssDataQuery(context, response);
 int count = query.CountPaths("/feed/entry");

@@ -19,7 +19,7 @@ namespace GoogleSheets
          
          String authToken = GetAuthToken(context, TasksApiBase.ServiceId);
          String url = TasksApiBase.TasksBaseUrl + "users/@me/lists/";
-         String title = context.HY("title");
+         String title = context.GetInput("title");
 
          // Input validation.
          if (ErrorContext.fY(title))

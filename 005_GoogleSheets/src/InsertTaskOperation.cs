@@ -43,7 +43,7 @@ namespace GoogleSheets
             this.agt = context;
             authToken = this.GetAuthToken(context, TasksApiBase.ServiceId);
             url = TasksApiBase.TasksBaseUrl + "lists/";
-            taskListId = context.HY("tasklistid");
+            taskListId = context.GetInput("tasklistid");
             flag = !ErrorContext.fY(taskListId);
             if (!flag)
             {
@@ -53,8 +53,8 @@ namespace GoogleSheets
             // ".../lists/L/tasks?parent=P&previous=Q"; they are not escaped.
             url = url + taskListId + "/tasks";
             
-            parent = context.HY("parent");
-            previous = context.HY("previous");
+            parent = context.GetInput("parent");
+            previous = context.GetInput("previous");
             
             flag = ErrorContext.fY(parent);
             if (!flag)
@@ -70,7 +70,7 @@ namespace GoogleSheets
                 url = url + (url.IndexOf("?") > 0 ? "&" : "?") + "previous=" + previous;
             }
             
-            title = context.HY("title");
+            title = context.GetInput("title");
             flag = !ErrorContext.fY(title);
             if (!flag)
             {
@@ -82,14 +82,14 @@ namespace GoogleSheets
             task = new ObjectMap();
             task.p((object)"title", (object)title);
 
-            notes = context.HY("notes");
+            notes = context.GetInput("notes");
             flag = ErrorContext.fY(notes);
             if (!flag)
             {
                 task.p((object)"notes", (object)notes);
             }
 
-            due = context.HY("due");
+            due = context.GetInput("due");
             flag = ErrorContext.fY(due);
             if (!flag)
             {

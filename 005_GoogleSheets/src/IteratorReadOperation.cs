@@ -15,7 +15,7 @@ namespace GoogleSheets {
 			StateStore store=(StateStore)(object)P.GetObject("StateStore");
 			iterator=(IteratorState)(object)store.ar("ITERATOR");
 			// Returns early when an iterator exists and a rows@next value is also set.
-			if(!(iterator==null||!ErrorContext.fY(P.HY("rows@next")))) {
+			if(!(iterator==null||!ErrorContext.fY(P.GetInput("rows@next")))) {
 				return;
 			}
 			if(iterator!=null) {
@@ -28,7 +28,7 @@ namespace GoogleSheets {
 				iterator=new IteratorState();
 				P.SetObject("OpSettings",((OperationContext)this).s);
 				iterator.A=P.RunAsIterator(processor,dbf);
-				int timeout=ErrorContext.YD(P.HY("Timeout"),300);
+				int timeout=ErrorContext.YD(P.GetInput("Timeout"),300);
 				// Timeout is never below 300, e.g. 120 becomes 300 and 600 stays 600.
 				iterator.A.bV(timeout>300?timeout:300);
 				// Buffer is five pages, e.g. 5000 rows for a page size of 1000.

@@ -17,8 +17,8 @@ namespace GoogleSheets {
             isFirstRow = true;
         }
         public override void Initialize(IRequestContext context) {
-            primaryKeyIdentifier = ErrorContext.YI(context.HY("primaryKeyIdentifier"), "id");
-            orientation = ErrorContext.YI(context.HY("Orientation"), "Vertical");
+            primaryKeyIdentifier = ErrorContext.YI(context.GetInput("primaryKeyIdentifier"), "id");
+            orientation = ErrorContext.YI(context.GetInput("Orientation"), "Vertical");
             base.Initialize(context);
             hasIndexedColumns = true;
         }

@@ -24,7 +24,7 @@ namespace GoogleSheets
       authToken=GetAuthToken(context,ContactsFeedClient.ContactsProjection);
 
       ObjectMap queryParams=new ObjectMap();
-      string maxResults=context.HY("maxresults");
+      string maxResults=context.GetInput("maxresults");
       // Each filter is added only when its input is non-empty, so an omitted input leaves the
       // service default in place.
       if(!ErrorContext.fY(maxResults))
@@ -34,13 +34,13 @@ namespace GoogleSheets
         queryParams.p("max-results",(""+BoolParser.ToInt(maxResults)));
       }
 
-      string startIndex=context.HY("startindex");
+      string startIndex=context.GetInput("startindex");
       if(!ErrorContext.fY(startIndex))
       {
         queryParams.p("start-index",(""+BoolParser.ToInt(startIndex)));
       }
       
-      string startModifiedDate=context.HY("startmodifieddate");
+      string startModifiedDate=context.GetInput("startmodifieddate");
       if(!ErrorContext.fY(startModifiedDate))
       {
         string formattedDate;
@@ -59,7 +59,7 @@ namespace GoogleSheets
         queryParams.p("updated-min",formattedDate);
       }
 
-      string endModifiedDate=context.HY("endmodifieddate");
+      string endModifiedDate=context.GetInput("endmodifieddate");
       if(!ErrorContext.fY(endModifiedDate))
       {
         string formattedDate;
@@ -74,7 +74,7 @@ namespace GoogleSheets
         queryParams.p("updated-max",formattedDate);
       }
 
-      string showDeleted=context.HY("showdeleted");
+      string showDeleted=context.GetInput("showdeleted");
       if(!ErrorContext.fY(showDeleted))
       {
         // The value is normalized through BoolParser.IsTrue before it goes into the query.

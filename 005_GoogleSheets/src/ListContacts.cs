@@ -25,17 +25,17 @@ namespace GoogleSheets
 
       // An empty domain uses the default contacts feed; any other value builds the feed URL for
       // that domain.
-      if(ErrorContext.fY(context.HY("domain")))
+      if(ErrorContext.fY(context.GetInput("domain")))
       {
         feedUrl=ContactsFeedClient.DefaultContactsFeedUrl;
       }
       else
       {
-        feedUrl=ContactsFeedClient.GetContactsFeedUrl(context.HY("domain"));
+        feedUrl=ContactsFeedClient.GetContactsFeedUrl(context.GetInput("domain"));
       }
 
       ObjectMap queryParams=new ObjectMap();
-      string maxResults=context.HY("maxresults");
+      string maxResults=context.GetInput("maxresults");
       // Each filter is added only when its input is non-empty; paging values pass through
       // BoolParser.ToInt and are sent as text.
       if(!ErrorContext.fY(maxResults))
@@ -43,13 +43,13 @@ namespace GoogleSheets
         queryParams.p("max-results",(""+BoolParser.ToInt(maxResults)));
       }
 
-      string startIndex=context.HY("startindex");
+      string startIndex=context.GetInput("startindex");
       if(!ErrorContext.fY(startIndex))
       {
         queryParams.p("start-index",(""+BoolParser.ToInt(startIndex)));
       }
       
-      string startModifiedDate=context.HY("startmodifieddate");
+      string startModifiedDate=context.GetInput("startmodifieddate");
       if(!ErrorContext.fY(startModifiedDate))
       {
         string formattedDate;
@@ -67,7 +67,7 @@ namespace GoogleSheets
         queryParams.p("updated-min",formattedDate);
       }
 
-      string endModifiedDate=context.HY("endmodifieddate");
+      string endModifiedDate=context.GetInput("endmodifieddate");
       if(!ErrorContext.fY(endModifiedDate))
       {
         string formattedDate;
@@ -82,20 +82,20 @@ namespace GoogleSheets
         queryParams.p("updated-max",formattedDate);
       }
 
-      string group=context.HY("group");
+      string group=context.GetInput("group");
       if(!ErrorContext.fY(group))
       {
         // The group value is sent unchanged; the operation description asks for a group id here.
         queryParams.p("group",group);
       }
 
-      string showDeleted=context.HY("showdeleted");
+      string showDeleted=context.GetInput("showdeleted");
       if(!ErrorContext.fY(showDeleted))
       {
         queryParams.p("showdeleted",(""+BoolParser.IsTrue(showDeleted)));
       }
 
-      string query=context.HY("query");
+      string query=context.GetInput("query");
       if(!ErrorContext.fY(query))
       {
         // The search text is sent unchanged as q, a full-text query on contact fields.

@@ -15,10 +15,10 @@ namespace GoogleSheets
 
 
         public override void Initialize(IRequestContext olEContext) {
-            hasHeader = ErrorContext.Ys(olEContext.HY("header"), false);
-            isColumnOrientation = ErrorContext.YP(olEContext.HY("Orientation"), "columns");
-            primaryKey = ErrorContext.YI(olEContext.HY("PrimaryKey"), "id");
-            respectCase = ErrorContext.Ys(olEContext.HY("transform:respectcase"), false);
+            hasHeader = ErrorContext.Ys(olEContext.GetInput("header"), false);
+            isColumnOrientation = ErrorContext.YP(olEContext.GetInput("Orientation"), "columns");
+            primaryKey = ErrorContext.YI(olEContext.GetInput("PrimaryKey"), "id");
+            respectCase = ErrorContext.Ys(olEContext.GetInput("transform:respectcase"), false);
             values = new ObjectMap();
         }
         public override void ProcessRow(Item ojDXRow) {

@@ -23,8 +23,8 @@ namespace GoogleSheets
          // users/@me/lists.
          String url = TasksApiBase.TasksBaseUrl + "users/@me/lists";
          
-         String maxResults = context.HY("maxresults");
-         String pageToken = context.HY("pagetoken");
+         String maxResults = context.GetInput("maxresults");
+         String pageToken = context.GetInput("pagetoken");
          
          if (!ErrorContext.fY(maxResults)) {
             // maxResults, when present, is always the first parameter, so it opens the query with

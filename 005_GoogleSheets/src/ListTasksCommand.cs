@@ -20,7 +20,7 @@ namespace GoogleSheets
          
          String authToken = GetAuthToken(context, TasksApiBase.ServiceId);
          String url = TasksApiBase.TasksBaseUrl + "lists/";
-         String taskListId = context.HY("tasklistid");
+         String taskListId = context.GetInput("tasklistid");
 
          // Input validation.
          if (ErrorContext.fY(taskListId))
@@ -30,18 +30,18 @@ namespace GoogleSheets
          // query string is started below.
          url = url + taskListId + "/tasks";
          
-         String maxResults = context.HY("maxresults");
-         String pageToken = context.HY("pagetoken");
-         String completedMax = context.HY("completedmax");
-         String completedMin = context.HY("completedmin");
-         String dueMax = context.HY("duemax");
-         String dueMin = context.HY("duemin");
-         String updatedMin = context.HY("updatedmin");
+         String maxResults = context.GetInput("maxresults");
+         String pageToken = context.GetInput("pagetoken");
+         String completedMax = context.GetInput("completedmax");
+         String completedMin = context.GetInput("completedmin");
+         String dueMax = context.GetInput("duemax");
+         String dueMin = context.GetInput("duemin");
+         String updatedMin = context.GetInput("updatedmin");
          // showcompleted defaults to true, while showdeleted and showhidden default to false.
          // Describe states the same defaults, so change both places together.
-         bool showCompleted = ErrorContext.Ys(context.HY("showcompleted"), true);
-         bool showDeleted = ErrorContext.Ys(context.HY("showdeleted"), false);
-         bool showHidden = ErrorContext.Ys(context.HY("showhidden"), false);
+         bool showCompleted = ErrorContext.Ys(context.GetInput("showcompleted"), true);
+         bool showDeleted = ErrorContext.Ys(context.GetInput("showdeleted"), false);
+         bool showHidden = ErrorContext.Ys(context.GetInput("showhidden"), false);
          // The three flags are always sent, so this first parameter can open the query with "?"
          // and every later one can use "&". For tasklistid "abc", the URL so far ends in
          // lists/abc/tasks?showCompleted=...

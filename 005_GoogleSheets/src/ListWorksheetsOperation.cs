@@ -20,9 +20,9 @@ namespace GoogleSheets {
       string connName = GetAuthToken(xml, GoogleSheetsBase.ServiceName);
      
       // inputs
-      string feedLink = xml.HY("feedlink");
-      string id = xml.HY("id");
-      string name = xml.HY("name");
+      string feedLink = xml.GetInput("feedlink");
+      string id = xml.GetInput("id");
+      string name = xml.GetInput("name");
 
       // determine proper feed link
       // feed link is prioritized by given order

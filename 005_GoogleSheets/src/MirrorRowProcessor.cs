@@ -15,7 +15,7 @@ namespace GoogleSheets
 
 		public override void Initialize(IRequestContext a)
 		{
-			this.tableName = a.HY("transform:tableName");
+			this.tableName = a.GetInput("transform:tableName");
 			this.columns = SqlApiHelpers.GetColumnSet(a, this.tableName);
 			this.context = a;
 			this.mirrorMap = new ObjectMap();

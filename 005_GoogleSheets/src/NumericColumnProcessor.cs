@@ -12,7 +12,7 @@ namespace GoogleSheets
 			EvdeFen.Sql.ColumnInfo b;
 			EvdeFen.Sql.ColumnInfo[] oInfos;
 			int c;
-			oInfos = SqlApiHelpers.ListColumnsForTable(a, a.HY("tablename"));
+			oInfos = SqlApiHelpers.ListColumnsForTable(a, a.GetInput("tablename"));
 			for (int nIndex = 0; nIndex < oInfos.Length; nIndex++)
 			{
 				b = oInfos[nIndex];

@@ -19,16 +19,16 @@ namespace GoogleSheets
 
 			// A scope is copied into the token set only when the request supplies a non-empty one;
 			// otherwise the token set keeps whatever scope it already had.
-			if (!ErrorContext.fY(a.HY("scope")))
+			if (!ErrorContext.fY(a.GetInput("scope")))
 			{
-				this.tokens.ay().p("scope", a.HY("scope"));
+				this.tokens.ay().p("scope", a.GetInput("scope"));
 			}
 
 			// Subclasses adjust the token set here, after the scope is applied and before the flow
 			// runs, so their changes can override the request scope.
 			this.ApplyOptions(a, this.tokens);
 
-			var authMode = a.HY("AuthMode");
+			var authMode = a.GetInput("AuthMode");
 			try
 			{
 				// Only an AuthMode equal to "WEB" selects mode 0; an empty or any other value

@@ -19,9 +19,9 @@ namespace GoogleSheets
 			// so both steps send matching settings.
 			var strtokenset = IOAuthSettings.ah(c);
 
-			if (!ErrorContext.fY(c.HY("scope")))
+			if (!ErrorContext.fY(c.GetInput("scope")))
 			{
-				strtokenset.ay().p("scope", c.HY("scope"));
+				strtokenset.ay().p("scope", c.GetInput("scope"));
 			}
 
 			this.ApplyOptions(c, strtokenset);

@@ -24,7 +24,7 @@ namespace GoogleSheets
             var conn = (ConnectionHandle)a.GetObject("connection");
 
             // Without a parsed query, the table name comes from the TableName setting.
-            this.tableName = q == null ? a.HY("TableName") : q.GetStatement().GetTableName();
+            this.tableName = q == null ? a.GetInput("TableName") : q.GetStatement().GetTableName();
             this.headerWritten = false;
 
             this.context = a;
@@ -36,7 +36,7 @@ namespace GoogleSheets
 
             // On a continuation request, rowCount starts above pageSize, so every record is
             // written straight away and no header is built.
-            if (!ErrorContext.fY(a.HY("rows@next")))
+            if (!ErrorContext.fY(a.GetInput("rows@next")))
             {
                 rowCount = pageSize + 1;
                 a.RunWithListener(this.CreateHandler(), a.GetInputItem(), this, null);

@@ -8,13 +8,13 @@ namespace GoogleSheets
         public override void Initialize(IRequestContext a)
         {
             // The key column defaults to "Id" when KeyAttr is not set.
-            string text = ErrorContext.YI(a.HY("KeyAttr"), "Id");
+            string text = ErrorContext.YI(a.GetInput("KeyAttr"), "Id");
             this.keyAttribute = text;
-            this.urlParam = a.HY("UrlParam");
+            this.urlParam = a.GetInput("UrlParam");
             this.rowCount = 0;
-            this.pageSize = ErrorContext.YD(a.HY(PageSizeKey), -1);
+            this.pageSize = ErrorContext.YD(a.GetInput(PageSizeKey), -1);
             // A single-row request starts with isPaged false.
-            this.isPaged = !ErrorContext.Ys(a.HY("isSingleRow"), false);
+            this.isPaged = !ErrorContext.Ys(a.GetInput("isSingleRow"), false);
         }
 
         public override void OnRow(Item a)
@@ -32,7 +32,7 @@ namespace GoogleSheets
 
         public override void OnStart(IRequestContext a)
         {
-            string text = a.HY("url");
+            string text = a.GetInput("url");
             // An empty key means no row was seen, so the page URL is left unchanged.
             bool flag = !ErrorContext.fY(this.keyValue);
             if (flag)

@@ -31,13 +31,13 @@ namespace GoogleSheets {
       string connName = GetAuthToken(xml, GoogleSheetsBase.ServiceName);
 
       // get op specific inputs
-      string range       = xml.HY("range");
-      string minRow      = xml.HY("minrow");
-      string maxRow      = xml.HY("maxrow");
+      string range       = xml.GetInput("range");
+      string minRow      = xml.GetInput("minrow");
+      string maxRow      = xml.GetInput("maxrow");
       int firstRow       = 1;
       int firstCell       = 1;
       bool rowCellFlag    = false;
-      ShowFormula     = ErrorContext.Ys(xml.HY("showformula"), false);
+      ShowFormula     = ErrorContext.Ys(xml.GetInput("showformula"), false);
 
       // minrow or maxrow takes priority over range; once either is given the range input is
       // ignored. LastColumn is not set here, so the row query relies on HasRowFilter being set
@@ -82,11 +82,11 @@ namespace GoogleSheets {
       }
 
       string Out = "";
-      string id = xml.HY("id");
-      string name = xml.HY("name");
-      string sheetName = xml.HY("sheetname");
-      string cellsFeed = xml.HY("cellsfeed");
-      string feedLink = xml.HY("feedlink");
+      string id = xml.GetInput("id");
+      string name = xml.GetInput("name");
+      string sheetName = xml.GetInput("sheetname");
+      string cellsFeed = xml.GetInput("cellsfeed");
+      string feedLink = xml.GetInput("feedlink");
 
       // first step of command logic: determine the cell range we need to get
       // 1. Cells feed URL

@@ -14,12 +14,12 @@ namespace GoogleSheets {
 
             // The sheet is looked up in the destination spreadsheet, because this is called after
             // a copy.
-            dbh = "https://sheets.googleapis.com/v4/spreadsheets/" + context.HY("DestinationSpreadsheetId") + ":batchUpdate";
+            dbh = "https://sheets.googleapis.com/v4/spreadsheets/" + context.GetInput("DestinationSpreadsheetId") + ":batchUpdate";
 
             BatchBuilder json = new BatchBuilder();
             json.h("/json/includeSpreadsheetInResponse", "false", CategoryCatalog<CategoryKind>.y);
-            json.h("/json/requests[0]/updateSheetProperties/properties/title", context.HY("sheetname"), CategoryCatalog<CategoryKind>.G);
-            json.h("/json/requests[0]/updateSheetProperties/properties/sheetId", context.HY("sheetid"), CategoryCatalog<CategoryKind>.G);
+            json.h("/json/requests[0]/updateSheetProperties/properties/title", context.GetInput("sheetname"), CategoryCatalog<CategoryKind>.G);
+            json.h("/json/requests[0]/updateSheetProperties/properties/sheetId", context.GetInput("sheetid"), CategoryCatalog<CategoryKind>.G);
             // Limits the update to the title, so other sheet properties stay as they are.
             json.h("/json/requests[0]/updateSheetProperties//fields", "title", CategoryCatalog<CategoryKind>.G);
 

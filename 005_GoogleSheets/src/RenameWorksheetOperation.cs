@@ -48,11 +48,11 @@ namespace GoogleSheets
 
             string feedUrl = "";
             // Get the feed link
-            string feedLink = context.HY("feedlink");
+            string feedLink = context.GetInput("feedlink");
             // Get the spreadsheet ID
-            string spreadsheetId = context.HY("id");
+            string spreadsheetId = context.GetInput("id");
             // Get the spreadsheet name
-            string name = context.HY("name");
+            string name = context.GetInput("name");
 
             // Work out the operation's feed url
             if (!ErrorContext.fY(feedLink))
@@ -81,13 +81,13 @@ namespace GoogleSheets
             Item parameters = context.NewItem();
             foreach (string key in context.GetInputItem().HP())
             {
-                parameters.YT(key, context.HY(key));
+                parameters.YT(key, context.GetInput(key));
             }
             parameters.YT("feedlink", feedUrl);
 
             // Find the worksheet
             string editLink = "", rowCount = "", colCount = "";
-            string oldName = context.HY("oldName");
+            string oldName = context.GetInput("oldName");
             foreach (Item sheet in context.RunForRows(new ListWorksheetsOperation(), parameters))
             {
                 if (sheet.Hr("ggl:sheetname").Equals(oldName))
@@ -107,7 +107,7 @@ namespace GoogleSheets
             // Set the old sheet name
             parameters.YT("sheetname", oldName);
 
-            string newName = context.HY("newName");
+            string newName = context.GetInput("newName");
             string xml = BuildWorksheetXml(newName, rowCount, colCount);
 
             ObjectMap headers = new ObjectMap();

@@ -296,7 +296,7 @@ internal class RssDataQuery
                 String[] rawNames = Source != null ? Source.GetInputItem().HM("rawxml#") : new String[0];
                 for (int raw = 0 ; raw < rawNames.Length; raw++)
                 {
-                    CollectAttribute((String)paths.I(index), Source.HY(rawNames[raw]), true, raw, record);
+                    CollectAttribute((String)paths.I(index), Source.GetInput(rawNames[raw]), true, raw, record);
                 }
                 // Child text is gathered only when no attribute expressions are configured, so
                 // configured attributes limit a record to those values.
@@ -493,9 +493,9 @@ internal class RssDataQuery
                     if (!raw && Source != null)
                     {
                         attributeName = MapAttributeName(Source, attributeName);
-                        if (!ErrorContext.fY(Source.aS("attrname", position)))
+                        if (!ErrorContext.fY(Source.GetInput("attrname", position)))
                         {
-                            attributeName = Source.aS("attrname", position);
+                            attributeName = Source.GetInput("attrname", position);
                         }
                     }
                     if (IsDefaultOutputActive())
@@ -587,7 +587,7 @@ internal class RssDataQuery
                     mappedName = mapped;
                     renamed = true;
                 }
-                String configuredName = Source.aS("attrname", position);
+                String configuredName = Source.GetInput("attrname", position);
                 if (!ErrorContext.fY(configuredName))
                 {
                     mappedName = configuredName;
@@ -870,7 +870,7 @@ internal class RssDataQuery
             for (int index = 0 ; index < names.Length; index++)
             {
                 String name = names[index];
-                String value = context.HY(name);
+                String value = context.GetInput(name);
                 values.p(name, value);
             }
         }

@@ -31,16 +31,16 @@ namespace GoogleSheets
 		{
 			this.registry = new ColumnTypeRegistry();
 			// PercentageToDecimal lets values with a trailing symbol be read as numbers.
-			this.registry.SetAllowTrailing(ErrorContext.Ys(a.HY("PercentageToDecimal"), false));
-			this.rowScanDepth = ErrorContext.YD(a.HY("RowScanDepth"), 100);
+			this.registry.SetAllowTrailing(ErrorContext.Ys(a.GetInput("PercentageToDecimal"), false));
+			this.rowScanDepth = ErrorContext.YD(a.GetInput("RowScanDepth"), 100);
 			this.rowsScanned = 0;
-			this.tableName = a.HY("TableName");
-			this.useSimpleNames = ErrorContext.Ys(a.HY("UseSimpleNames"), false);
-			this.primaryKey = ErrorContext.YI(a.HY("PrimaryKey"), "");
-			this.typeDetectionScheme = a.HY("TypeDetectionScheme");
+			this.tableName = a.GetInput("TableName");
+			this.useSimpleNames = ErrorContext.Ys(a.GetInput("UseSimpleNames"), false);
+			this.primaryKey = ErrorContext.YI(a.GetInput("PrimaryKey"), "");
+			this.typeDetectionScheme = a.GetInput("TypeDetectionScheme");
 			this.ordinalToName = new KeyIndexMap<int, string>();
 			this.nameToOrdinal = new KeyIndexMap<string, int>();
-			string d = a.HY("culture");
+			string d = a.GetInput("culture");
 			if (!ErrorContext.fY(d))
 			{
 				this.registry.SetCulture(d);

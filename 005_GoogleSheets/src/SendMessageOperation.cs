@@ -27,8 +27,8 @@ namespace GoogleSheets
             
             this.agt = context;
 
-            buddyId = context.HY("buddyid");
-            email = context.HY("email");
+            buddyId = context.GetInput("buddyid");
+            email = context.GetInput("email");
             
             flag = !(email.IndexOf("@") == -1);
             if (!flag) {
@@ -41,21 +41,21 @@ namespace GoogleSheets
             session.O("ParseHTML=true");
             // The message text is placed inside html and body tags with no escaping, so markup in
             // the input is sent as markup.
-            session.abn("<html><body>" + context.HY("message") + "</body></html>");
+            session.abn("<html><body>" + context.GetInput("message") + "</body></html>");
 
             context.ar("sender", email);
             context.ar("recipient", buddyId);
 
             // domain was already applied by ApplyConnectionSettings; this sets it again just
             // before login.
-            flag = ErrorContext.fY(context.HY("domain"));
+            flag = ErrorContext.fY(context.GetInput("domain"));
             if (!flag) {
-              session.H(context.HY("domain"));
+              session.H(context.GetInput("domain"));
             }
 
             // Login must come before z(buddyId), which is given the recipient; the success outputs
             // are set only after both calls return without throwing.
-            session.s(email, context.HY("password"));
+            session.s(email, context.GetInput("password"));
             session.z(buddyId);
 
             context.ar("recipient", buddyId);

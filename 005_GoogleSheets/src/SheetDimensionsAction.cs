@@ -14,11 +14,11 @@ namespace GoogleSheets {
 		 /// other sheet properties are left unchanged.
 		 /// </summary>
 		 public void Execute(IRequestContext olEContext) 	{ //main 
-            string sOrientation = olEContext.HY("Orientation");
-            string sSpreadsheetId = olEContext.HY("SpreadSheetId");
-            string sSheetId = olEContext.HY("SheetId");
-            string sColumnCount = olEContext.HY("ColumnCount");
-            string sRowCount = olEContext.HY("RowCount");
+            string sOrientation = olEContext.GetInput("Orientation");
+            string sSpreadsheetId = olEContext.GetInput("SpreadSheetId");
+            string sSheetId = olEContext.GetInput("SheetId");
+            string sColumnCount = olEContext.GetInput("ColumnCount");
+            string sRowCount = olEContext.GetInput("RowCount");
 
             BatchBuilder json = new BatchBuilder();
             json.p("/json/requests[0]/updateSheetProperties/properties/sheetId", sSheetId);

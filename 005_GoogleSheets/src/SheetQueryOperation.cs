@@ -23,10 +23,10 @@ namespace GoogleSheets
             string query, visApiLink, token;
 
             // get the query string
-            query = context.HY("query");
+            query = context.GetInput("query");
 
             // get the visualization API link
-            visApiLink = context.HY("visapilink");
+            visApiLink = context.GetInput("visapilink");
 
             // access token
             token = ((GoogleServiceBase)this).GetAuthToken(context, GoogleSheetsBase.ServiceName);
@@ -53,34 +53,34 @@ namespace GoogleSheets
         private void QueryListFeed(IRequestContext context, string query, string token)
         {
             // get the spreadsheet name
-            string name = context.HY("name");
+            string name = context.GetInput("name");
 
             // get the sheetname
-            string sheetName = context.HY("sheetname");
+            string sheetName = context.GetInput("sheetname");
 
             // IsReverseOrder
-            string reverse = context.HY("reverse").ToLower();
+            string reverse = context.GetInput("reverse").ToLower();
 
             // get the sorted column
-            string orderBy = context.HY("orderby");
+            string orderBy = context.GetInput("orderby");
 
             // get the max results
-            string maxResults = context.HY("maxresults");
+            string maxResults = context.GetInput("maxresults");
 
             // get the start result
-            string start = context.HY("start");
+            string start = context.GetInput("start");
 
             // Get the worksheet id
-            string worksheetId = context.HY("id");
+            string worksheetId = context.GetInput("id");
 
             // Get the row id
-            string rowId = ErrorContext.YI(context.HY("rowid"), "");
+            string rowId = ErrorContext.YI(context.GetInput("rowid"), "");
 
             // Get the listfeed
-            string listFeed = context.HY("listfeed");
+            string listFeed = context.GetInput("listfeed");
 
             // Get the feedlink
-            string feedLink = context.HY("feedlink");
+            string feedLink = context.GetInput("feedlink");
 
             // feed link
             string url = "";
@@ -140,7 +140,7 @@ namespace GoogleSheets
 
             // Prepare DataDictionary for the XReader control
             ObjectMap map = new ObjectMap();
-            if (ErrorContext.fY(context.HY("rowid")))
+            if (ErrorContext.fY(context.GetInput("rowid")))
             {
                 // parent element will be <feed>
                 map.p("/feed/entry@etag", "etag");
@@ -154,7 +154,7 @@ namespace GoogleSheets
                 map.p("/entry/link@href", "rowlink");
                 map.p("/entry/id'", "rowid");
             }
-            feedClient.h(map, (ErrorContext.fY(context.HY("rowid"))) ? "/feed/entry" : "/entry", true);
+            feedClient.h(map, (ErrorContext.fY(context.GetInput("rowid"))) ? "/feed/entry" : "/entry", true);
             feedClient.K(true);
 
             responseBuffer = new Utf8ByteBuffer();

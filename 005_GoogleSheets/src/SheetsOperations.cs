@@ -180,8 +180,8 @@ namespace GoogleSheets {
 	/// </summary>
 	internal class CreateSchemaOperation : IApiMethod {
 		public void Execute(IRequestContext context) {
-			string table = context.HY("TableName");
-			string file = context.HY("FileName");
+			string table = context.GetInput("TableName");
+			string file = context.GetInput("FileName");
 			if (ErrorContext.fY(table) || ErrorContext.fY(file))
 				throw new ApiException("400", "TableName and FileName are required.");
 			ColumnInfo[] columns = SqlApiHelpers.ListColumnsForTable(context, table);
@@ -198,10 +198,10 @@ namespace GoogleSheets {
 				script.Append(" />\n");
 			}
 			script.Append("  </mirorel:info>\n");
-			Method(script, "GET", context.HY("getop"));
-			Method(script, "POST", context.HY("postop"));
-			Method(script, "MERGE", context.HY("mergeop"));
-			Method(script, "DELETE", context.HY("deleteop"));
+			Method(script, "GET", context.GetInput("getop"));
+			Method(script, "POST", context.GetInput("postop"));
+			Method(script, "MERGE", context.GetInput("mergeop"));
+			Method(script, "DELETE", context.GetInput("deleteop"));
 			script.Append("</mirorel:script>\n");
 			System.IO.File.WriteAllText(Environment.ExpandEnvironmentVariables(file), script.ToString());
 			context.ar("Result", "Success");

@@ -54,7 +54,7 @@ namespace GoogleSheets
 		  this.Config.ar("ssl:subject", this.subject);
 		  this.Config.ar("ssl:serialnum", this.serialNumber);				
 	  }
-	  if(!ErrorContext.fY(this.Config.HY("")) && BoolParser.IsTrue(this.Config.HY("")) && null != this.StatusCodes){
+	  if(!ErrorContext.fY(this.Config.GetInput("")) && BoolParser.IsTrue(this.Config.GetInput("")) && null != this.StatusCodes){
 		  int i = 0;
 		  for(;i < this.StatusCodes.R();i++){
 			  this.Config.ar("ssl:status#", (string)this.StatusCodes.s(i));
@@ -152,8 +152,8 @@ namespace GoogleSheets
       bool result = defaultResult;
       if (null != context)
       {
-		string sslCert = context.HY("sslcert");
-		string logFile = context.HY("logfile");
+		string sslCert = context.GetInput("sslcert");
+		string logFile = context.GetInput("logfile");
 		return SslValidator.VerifyCertificate(sslCert, logFile, certificate, defaultResult);
       }
       return result;
@@ -251,7 +251,7 @@ namespace GoogleSheets
 
     public void LogMessage(int level, string message) {
 	  try{
-			if(!ErrorContext.fY(this.Config.HY("showlog")) && BoolParser.IsTrue(this.Config.HY("showlog"))){
+			if(!ErrorContext.fY(this.Config.GetInput("showlog")) && BoolParser.IsTrue(this.Config.GetInput("showlog"))){
 				this.Config.ar("log#", message);
 			}
 		}catch(Exception){}
@@ -278,13 +278,13 @@ namespace GoogleSheets
     public void AddStatus(string status) {
 	  this.StatusCodes.Add(status);
 	  try {
-		  string logFile = this.Config.HY("logfile");
+		  string logFile = this.Config.GetInput("logfile");
 		  if (!ErrorContext.fY(logFile)) {
 			  LogWriter writer = LogWriter.ForFile(logFile);
-			  if (!ErrorContext.fY(this.Config.HY("connectionid"))) {
-				  writer.WriteFormat(5, "[Connection {0}] [SSLStatus]: {1}", new string[] { this.Config.HY("connectionid"), status });
+			  if (!ErrorContext.fY(this.Config.GetInput("connectionid"))) {
+				  writer.WriteFormat(5, "[Connection {0}] [SSLStatus]: {1}", new string[] { this.Config.GetInput("connectionid"), status });
 			  } else {
-				  writer.WriteFormat(5, "[SSLStatus]: {1}", new string[] { this.Config.HY("connectionid"), status });
+				  writer.WriteFormat(5, "[SSLStatus]: {1}", new string[] { this.Config.GetInput("connectionid"), status });
 			  }
 		  }
 	  } catch (ApiException) {

@@ -6,7 +6,7 @@ namespace GoogleSheets
     {
         public override void Initialize(IRequestContext a)
         {
-            this.tableName = a.HY("transform:tableName");
+            this.tableName = a.GetInput("transform:tableName");
             // Column aliases are read once per request from the connection.
             this.tableInfo = SqlApiHelpers.GetColumnSetForConnection((IDataConnection)(ConnectionHandle)a.GetObject("connection"), this.tableName);
         }

@@ -22,58 +22,58 @@ namespace GoogleSheets
             session.r(TalkOperationBase.TalkPort);
             session.t(0);
             // timeout defaults to 60 seconds when the input is not given.
-            session.v(ErrorContext.YD(context.HY("timeout"), 60));
+            session.v(ErrorContext.YD(context.GetInput("timeout"), 60));
 
-            flag = ErrorContext.fY(context.HY("domain"));
+            flag = ErrorContext.fY(context.GetInput("domain"));
             if (!flag) {
-              session.H(context.HY("domain"));
+              session.H(context.GetInput("domain"));
             }
             
-            flag = ErrorContext.fY(context.HY("firewall_server"));
+            flag = ErrorContext.fY(context.GetInput("firewall_server"));
             // All firewall settings apply only when firewall_server is set. A firewall_type other
             // than the four listed values leaves the type as it was.
             if (! flag) {
               session.F();
-              session.I(context.HY("firewall_server"));
-              flag = ! context.HY("firewall_type").ToLower().Equals("none");
+              session.I(context.GetInput("firewall_server"));
+              flag = ! context.GetInput("firewall_type").ToLower().Equals("none");
               if (! flag) {
                 session.e(0);
               }
               else {
-                flag = ! context.HY("firewall_type").ToLower().Equals("tunnel");
+                flag = ! context.GetInput("firewall_type").ToLower().Equals("tunnel");
                 if (! flag) {
                   session.e(1);
                 }
                 else {
-                  flag = ! context.HY("firewall_type").ToLower().Equals("socks4");
+                  flag = ! context.GetInput("firewall_type").ToLower().Equals("socks4");
                   if (! flag) {
                     session.e(2);
                   }
                   else {
-                    flag = ! context.HY("firewall_type").ToLower().Equals("socks5");
+                    flag = ! context.GetInput("firewall_type").ToLower().Equals("socks5");
                     if (! flag) {
                       session.e(3);
                     }
                   }
                 }
               }
-              flag = ErrorContext.fY(context.HY("firewall_port"));
+              flag = ErrorContext.fY(context.GetInput("firewall_port"));
               if (! flag) {
                 // firewall_port is parsed by BoolParser.ToLong and cast to int; no range check is made
                 // here.
-                session.B((int) BoolParser.ToLong(context.HY("firewall_port")));
+                session.B((int) BoolParser.ToLong(context.GetInput("firewall_port")));
               }
-              flag = ErrorContext.fY(context.HY("firewall_user"));
+              flag = ErrorContext.fY(context.GetInput("firewall_user"));
               if (! flag) {
-                session.G(context.HY("firewall_user"));
+                session.G(context.GetInput("firewall_user"));
               }
-              flag = ErrorContext.fY(context.HY("firewall_password"));
+              flag = ErrorContext.fY(context.GetInput("firewall_password"));
               if (! flag) {
-                session.J(context.HY("firewall_password"));
+                session.J(context.GetInput("firewall_password"));
               }
             }
               
-            recordFile = context.HY("recordtofile");
+            recordFile = context.GetInput("recordtofile");
             flag = ErrorContext.fY(recordFile);
             if (! flag) {
                // The file name is placed inside double quotes with no escaping, so a name that

@@ -20,13 +20,13 @@ namespace GoogleSheets
             string editUrl = "";
 
             // the column name
-            string column = context.HY("col");
+            string column = context.GetInput("col");
 
             // the row number
-            string row = context.HY("row");
+            string row = context.GetInput("row");
 
             // the new cell value
-            string value = context.HY("value");
+            string value = context.GetInput("value");
 
             if (ErrorContext.fY(value))
             {
@@ -37,19 +37,19 @@ namespace GoogleSheets
             string token = ((GoogleServiceBase)this).GetAuthToken(context, GoogleSheetsBase.ServiceName);
 
             // Get the worksheet id
-            string worksheetId = context.HY("id");
+            string worksheetId = context.GetInput("id");
 
             // Get the spreadsheet name
-            string name = context.HY("name");
+            string name = context.GetInput("name");
 
             // Get the worksheet name
-            string sheetName = context.HY("sheetname");
+            string sheetName = context.GetInput("sheetname");
 
             // Get the cell feed
-            string cellsFeed = context.HY("cellsfeed");
+            string cellsFeed = context.GetInput("cellsfeed");
 
             // Get the feedlink
-            string feedLink = context.HY("feedlink");
+            string feedLink = context.GetInput("feedlink");
 
             // use specified listfeed
             if (!ErrorContext.fY(cellsFeed))

@@ -21,7 +21,7 @@ namespace GoogleSheets
       agt=context;
       string authToken=GetAuthToken(context,ContactsFeedClient.ContactsProjection);
       
-      string editLink=context.HY("editlink");
+      string editLink=context.GetInput("editlink");
 
       // The group is fetched through its edit link first; an empty response is treated as not
       // found.
@@ -36,7 +36,7 @@ namespace GoogleSheets
 
       ContactGroup group=ParseGroup(context,"/entry");
 
-      string etag=context.HY("etag");
+      string etag=context.GetInput("etag");
       ObjectMap headers=new ObjectMap();
       // A given etag makes the update fail if the group changed since it was read; without one,
       // "*" matches any version and the update overwrites.
@@ -49,7 +49,7 @@ namespace GoogleSheets
         headers.p("If-Match","*");
       }
 
-      string groupName=context.HY("group");
+      string groupName=context.GetInput("group");
       // Only a null name leaves the title alone; an empty string is applied as the new title.
       if(groupName!=null)
       {
@@ -57,9 +57,9 @@ namespace GoogleSheets
       }
 
       // extended property name and values
-      int nameCount=context.Ha("extendedpropertyname");
-      int valueCount=context.Ha("extendedpropertyvalue");
-      int typeCount=context.Ha("extendedpropertytype");
+      int nameCount=context.GetInputCount("extendedpropertyname");
+      int valueCount=context.GetInputCount("extendedpropertyvalue");
+      int typeCount=context.GetInputCount("extendedpropertytype");
       if(nameCount!=valueCount)
         throw ApiErrorFactory.Create("ContactGroupUpdateException","The ExtendedPropertyName count must equal the ExtendPropertyValue count.");
 
@@ -67,9 +67,9 @@ namespace GoogleSheets
       // KeyValuePair.
       for(index=0;index<nameCount;++index)
       {
-        propertyName=context.aS("extendedpropertyname",index);
-        propertyValue=context.aS("extendedpropertyvalue",index);
-        propertyType= ((index<typeCount) ? ExtendedPropertyType.Parse(context.aS("extendedpropertytype",index)) : ExtendedPropertyType.KeyValuePair);
+        propertyName=context.GetInput("extendedpropertyname",index);
+        propertyValue=context.GetInput("extendedpropertyvalue",index);
+        propertyType= ((index<typeCount) ? ExtendedPropertyType.Parse(context.GetInput("extendedpropertytype",index)) : ExtendedPropertyType.KeyValuePair);
         // Removing before adding replaces a property of the same name instead of adding a second
         // copy.
         group.RemoveItem(propertyName);

@@ -16,8 +16,8 @@ namespace GoogleSheets
             if (ErrorContext.s()) ErrorContext.OU(context, null);
             Config = context;
 
-            int columnCount = context.Ha("col");
-            int rowCount = context.Ha("row");
+            int columnCount = context.GetInputCount("col");
+            int rowCount = context.GetInputCount("row");
             if (columnCount == 0 || rowCount == 0)
             {
                 throw new ParameterMissingException("The 'col' and 'row' must be specified.");
@@ -33,15 +33,15 @@ namespace GoogleSheets
             for (int i = 0; i < columnCount; i++)
             {
                 ObjectMap cell = new ObjectMap();
-                cell.p("col", context.aS("col", i));
-                cell.p("row", context.aS("row", i));
-                cell.p("value", ErrorContext.YI(context.aS("value", i), ""));
+                cell.p("col", context.GetInput("col", i));
+                cell.p("row", context.GetInput("row", i));
+                cell.p("value", ErrorContext.YI(context.GetInput("value", i), ""));
                 cells.Add(cell);
 
                 // Work out the maximum row number
-                if (maxRow < ErrorContext.YD(context.aS("row", i), 0))
+                if (maxRow < ErrorContext.YD(context.GetInput("row", i), 0))
                 {
-                    maxRow = ErrorContext.YD(context.aS("row", i), 0);
+                    maxRow = ErrorContext.YD(context.GetInput("row", i), 0);
                 }
             }
 
@@ -52,19 +52,19 @@ namespace GoogleSheets
             string token = ((GoogleServiceBase)this).GetAuthToken(context, GoogleSheetsBase.ServiceName);
 
             // Get the worksheet id
-            string worksheetId = context.HY("id");
+            string worksheetId = context.GetInput("id");
 
             // Get the spreadsheet name
-            string name = context.HY("name");
+            string name = context.GetInput("name");
 
             // Get the worksheet name
-            string sheetName = context.HY("sheetname");
+            string sheetName = context.GetInput("sheetname");
 
             // Get the cell feed
-            string cellsFeed = context.HY("cellsfeed");
+            string cellsFeed = context.GetInput("cellsfeed");
 
             // Get the feedlink
-            string feedLink = context.HY("feedlink");
+            string feedLink = context.GetInput("feedlink");
 
             // use specified listfeed
             if (!ErrorContext.fY(cellsFeed))

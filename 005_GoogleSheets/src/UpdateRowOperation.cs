@@ -47,12 +47,12 @@ namespace GoogleSheets
             this.agt = context;
 
             authToken = ((GoogleServiceBase)this).GetAuthToken(context, GoogleSheetsBase.ServiceName);
-            row = context.HY("row");
-            rowLink = context.HY("rowlink");
+            row = context.GetInput("row");
+            rowLink = context.GetInput("rowlink");
             
-            name = context.HY("name");
-            sheetName = context.HY("sheetname");
-            id = context.HY("id");
+            name = context.GetInput("name");
+            sheetName = context.GetInput("sheetname");
+            id = context.GetInput("id");
             
             editLink = "";
             
@@ -127,8 +127,8 @@ namespace GoogleSheets
                 
                 for (index = 0; index < mapKeys.Length; index++)
                 {
-                    column = context.HY(mapKeys[index]).ToLower();
-		            value = context.HY(mapKeys[index].Substring(4));
+                    column = context.GetInput(mapKeys[index]).ToLower();
+		            value = context.GetInput(mapKeys[index].Substring(4));
                 
 		            values.p((object)column, (object)value);
                 }
@@ -146,7 +146,7 @@ namespace GoogleSheets
                 
                 for (index = 0; index < mapKeys.Length; index++)
                 {
-                    column = context.HY(mapKeys[index]).ToLower();
+                    column = context.GetInput(mapKeys[index]).ToLower();
                     
                     // Change to id
                     flag = column.Equals("_id");
@@ -155,7 +155,7 @@ namespace GoogleSheets
                         column = "id";
                     }
                     
-                    value = context.HY(mapKeys[index].Substring(4));
+                    value = context.GetInput(mapKeys[index].Substring(4));
                     
                     // Only prefixed child nodes, the row's column fields, take part; other entry
                     // elements such as link or title are skipped.
@@ -203,14 +203,14 @@ namespace GoogleSheets
                 
                 // Without an etag, If-Match "*" lets the update overwrite whatever version the row
                 // holds now; with one, the update applies only to that version.
-                flag = !ErrorContext.fY(context.HY("etag"));
+                flag = !ErrorContext.fY(context.GetInput("etag"));
                 if (!flag)
                 {
                     headers.p((object)"If-Match", (object)"*");
                 }
                 else
                 {
-                    headers.p((object)"If-Match", (object) context.HY("etag"));
+                    headers.p((object)"If-Match", (object) context.GetInput("etag"));
                 }
                 
                 response = this.SendRequestWithHeaders(GoogleServiceBase.UpdateAction, requestBody, authToken, editLink, headers);

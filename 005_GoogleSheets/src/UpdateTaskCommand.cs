@@ -21,8 +21,8 @@ namespace GoogleSheets
          String authToken = GetAuthToken(context, TasksApiBase.ServiceId);
          String url = TasksApiBase.TasksBaseUrl + "lists/";
 
-         String taskListId = context.HY("tasklistid");
-         String taskId = context.HY("taskid");
+         String taskListId = context.GetInput("tasklistid");
+         String taskId = context.GetInput("taskid");
 
          // Input validation.
          if (ErrorContext.fY(taskListId) || ErrorContext.fY(taskId))
@@ -31,10 +31,10 @@ namespace GoogleSheets
          // The path becomes lists/{tasklistid}/tasks/{taskid}, for example lists/abc/tasks/t1.
          url = url + taskListId + "/tasks/" + taskId;
          
-         String title = context.HY("title");
-         String notes = context.HY("notes");
-         String due = context.HY("due");
-         String status = context.HY("status");
+         String title = context.GetInput("title");
+         String notes = context.GetInput("notes");
+         String due = context.GetInput("due");
+         String status = context.GetInput("status");
          // Optional fields are added in the order title, notes, due, status.
          ObjectMap body = new ObjectMap();
          // Each field is left out only when it is null. An empty string is still sent, as "" for

@@ -20,7 +20,7 @@ namespace GoogleSheets
          
          String authToken = GetAuthToken(context, TasksApiBase.ServiceId);
          String url = TasksApiBase.TasksBaseUrl + "users/@me/lists/";
-         String id = context.HY("id");
+         String id = context.GetInput("id");
 
          // Input validation.
          if (ErrorContext.fY(id))
@@ -28,7 +28,7 @@ namespace GoogleSheets
          
          // The path becomes users/@me/lists/{id}, the same path used by get and delete.
          url += id;
-         String title = context.HY("title");
+         String title = context.GetInput("title");
          ObjectMap body = new ObjectMap();
          // Only a null title is left out of the body. An empty title string is still sent as
          // "title": "".

@@ -20,7 +20,7 @@ namespace GoogleSheets
 			HttpClientSettings settings = new HttpClientSettings(context.GetInputItem());
 
 			//Get the referrer if any.
-			string referer = context.HY("referer");
+			string referer = context.GetInput("referer");
 			// The referer is only sent when supplied, because the key may be tied to it.
 			flag = referer == null || referer.Equals("");
 			if (!flag)
@@ -30,23 +30,23 @@ namespace GoogleSheets
 			//Build the query string for the web service to search.
 			TextBuilder url = new TextBuilder();
 			url.bH("http://ajax.googleapis.com/ajax/services/search/web?");
-			url.bH("v=1.0&q=" + ErrorContext.fV(context.HY("search")));
+			url.bH("v=1.0&q=" + ErrorContext.fV(context.GetInput("search")));
 			// The results size is lowercased and appended without URL encoding.
-			url.bH("&rsz=" + context.HY("results").ToLower());
-			string start = context.HY("start");
+			url.bH("&rsz=" + context.GetInput("results").ToLower());
+			string start = context.GetInput("start");
 			flag = ErrorContext.fY(start);
 			if (!flag)
 			{
 				url.bH("&start=" + ErrorContext.fV(start));
 			}
-			string safeSearch = context.HY("safesearch");
+			string safeSearch = context.GetInput("safesearch");
 			flag = ErrorContext.fY(safeSearch);
 			if (!flag)
 			{
 				url.bH("&safe=" + safeSearch.ToLower());
 			}
-			string apiKey = context.HY("apikey");
-			flag = ErrorContext.fY(context.HY("apikey"));
+			string apiKey = context.GetInput("apikey");
+			flag = ErrorContext.fY(context.GetInput("apikey"));
 			if (!flag)
 			{
 				url.bH("&key=" + ErrorContext.fV(apiKey));

@@ -9,12 +9,12 @@ namespace GoogleSheets.Tests {
 	public class RowIteratorTests {
 		private sealed class Numbers : IApiMethod {
 			public void Execute(IRequestContext context) {
-				int count = int.Parse(context.HY("count"));
+				int count = int.Parse(context.GetInput("count"));
 				for (int i = 1; i <= count; i++) {
 					context.ar("n", i.ToString());
 					context.PushOutput();
 				}
-				if (context.HY("fail") != null) throw new ApiException("500", "broken");
+				if (context.GetInput("fail") != null) throw new ApiException("500", "broken");
 			}
 		}
 

@@ -51,11 +51,11 @@ namespace GoogleSheets {
 		/// earlier operation of the connection kept for the service; refused when there is none.
 		/// </summary>
 		protected internal string GetAuthToken(IRequestContext context, string service) {
-			string token = context.HY("authtoken");
+			string token = context.GetInput("authtoken");
 			string key = "authtoken:" + service;
-			if (ErrorContext.fY(token) && (useSharedAuth || ErrorContext.Ys(context.HY("shareauthtoken"), false))) token = context.GetObject(key) as string;
+			if (ErrorContext.fY(token) && (useSharedAuth || ErrorContext.Ys(context.GetInput("shareauthtoken"), false))) token = context.GetObject(key) as string;
 			if (ErrorContext.fY(token)) throw new ParameterMissingException("The authtoken must be specified.");
-			if (useSharedAuth || ErrorContext.Ys(context.HY("shareauthtoken"), false)) context.SetObject(key, token);
+			if (useSharedAuth || ErrorContext.Ys(context.GetInput("shareauthtoken"), false)) context.SetObject(key, token);
 			return token;
 		}
 
@@ -168,7 +168,7 @@ namespace GoogleSheets {
 
 	/// <summary>The readable names the feed operations call the request context by.</summary>
 	internal static class RequestContextNames {
-		public static string GetInput(this IRequestContext context, string name) { return context.HY(name); }
+		public static string GetInput(this IRequestContext context, string name) { return context.GetInput(name); }
 		public static void SetOutput(this IRequestContext context, string name, string value) { context.ar(name, value); }
 		public static void AddValue(this IRequestContext context, string name, string value) { context.ar(name, value); }
 		public static void Push(this IRequestContext context, string title, object details) { context.Log(title, details); }

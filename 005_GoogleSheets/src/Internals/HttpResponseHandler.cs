@@ -39,7 +39,7 @@ namespace GoogleSheets {
 			// An operation that hands its request settings to the run (OpSettings: the paged and
 			// iterated reads) has them written into the request item this step reads.
 			RequestSettings shared = context.GetObject("OpSettings") as RequestSettings;
-			if (shared != null && ErrorContext.fY(context.HY("url"))) OperationContext.WriteSettings(context.GetInputItem(), shared);
+			if (shared != null && ErrorContext.fY(context.GetInput("url"))) OperationContext.WriteSettings(context.GetInputItem(), shared);
 			for (int i = 0; i < steps.GetCount(); i++) steps.ItemAt(i).Initialize(context);
 			OutputWriter writer = CreateWriter();
 			if (writer.Request == null) writer.Initialize(context);
@@ -91,24 +91,24 @@ namespace GoogleSheets {
 		}
 
 		internal static HttpWebResponse Send(IRequestContext context) {
-			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(context.HY("url"));
-			request.Method = ErrorContext.YI(context.HY("requesttype"), "GET").ToUpperInvariant();
-			int timeout = ErrorContext.YD(context.HY("Timeout"), 0);
+			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(context.GetInput("url"));
+			request.Method = ErrorContext.YI(context.GetInput("requesttype"), "GET").ToUpperInvariant();
+			int timeout = ErrorContext.YD(context.GetInput("Timeout"), 0);
 			if (timeout > 0) request.Timeout = timeout * 1000;
-			if (!ErrorContext.fY(context.HY("authtoken"))) request.Headers[HttpRequestHeader.Authorization] = "Bearer " + context.HY("authtoken");
-			if (!ErrorContext.fY(context.HY("ProxyServer"))) {
-				WebProxy proxy = new WebProxy(context.HY("ProxyServer"), ErrorContext.YD(context.HY("ProxyPort"), 80));
-				if (!ErrorContext.fY(context.HY("ProxyUser"))) proxy.Credentials = new NetworkCredential(context.HY("ProxyUser"), context.HY("ProxyPassword"));
+			if (!ErrorContext.fY(context.GetInput("authtoken"))) request.Headers[HttpRequestHeader.Authorization] = "Bearer " + context.GetInput("authtoken");
+			if (!ErrorContext.fY(context.GetInput("ProxyServer"))) {
+				WebProxy proxy = new WebProxy(context.GetInput("ProxyServer"), ErrorContext.YD(context.GetInput("ProxyPort"), 80));
+				if (!ErrorContext.fY(context.GetInput("ProxyUser"))) proxy.Credentials = new NetworkCredential(context.GetInput("ProxyUser"), context.GetInput("ProxyPassword"));
 				request.Proxy = proxy;
 			}
-			string serverCert = context.HY("SSLServerCert");
+			string serverCert = context.GetInput("SSLServerCert");
 			request.ServerCertificateValidationCallback = delegate(object sender, X509Certificate certificate, X509Chain chain, SslPolicyErrors errors) {
 				return errors == SslPolicyErrors.None || AcceptsCertificate(serverCert, certificate);
 			};
-			string body = context.HY("postdata");
+			string body = context.GetInput("postdata");
 			if (!ErrorContext.fY(body) || request.Method == "POST" || request.Method == "PUT" || request.Method == "PATCH") {
 				byte[] bytes = Encoding.UTF8.GetBytes(body ?? "");
-				request.ContentType = ErrorContext.YI(context.HY("contenttype"), "application/json");
+				request.ContentType = ErrorContext.YI(context.GetInput("contenttype"), "application/json");
 				request.ContentLength = bytes.Length;
 				using (Stream stream = request.GetRequestStream()) stream.Write(bytes, 0, bytes.Length);
 			}

@@ -21,18 +21,18 @@ namespace GoogleSheets {
 
 		public static IOAuthSettings ah(IRequestContext context) {
 			IOAuthSettings tokens = new IOAuthSettings();
-			tokens.ClientId = context.HY("OAuthClientId");
-			tokens.ClientSecret = context.HY("OAuthClientSecret");
-			tokens.RedirectUri = ErrorContext.YI(context.HY("redirect_uri"), ErrorContext.YI(context.HY("CallbackURL"), "urn:ietf:wg:oauth:2.0:oob"));
-			tokens.Code = ErrorContext.YI(context.HY("code"), context.HY("Verifier"));
-			tokens.RefreshToken = ErrorContext.YI(context.HY("refreshToken"), context.HY("OAuthRefreshToken"));
-			tokens.ProxyServer = context.HY("ProxyServer");
-			tokens.ProxyPort = ErrorContext.YD(context.HY("ProxyPort"), 80);
-			tokens.options.p("scope", ErrorContext.YI(context.HY("scope"), "https://www.googleapis.com/auth/spreadsheets https://www.googleapis.com/auth/drive"));
-			tokens.options.p("response_type", ErrorContext.YI(context.HY("response_type"), "CODE").ToLowerInvariant());
-			tokens.options.p("access_type", ErrorContext.YI(context.HY("access_type"), "OFFLINE").ToLowerInvariant());
-			tokens.options.p("approval_prompt", ErrorContext.YI(context.HY("approval_prompt"), "AUTO").ToLowerInvariant());
-			if (!ErrorContext.fY(context.HY("State"))) tokens.options.p("state", context.HY("State"));
+			tokens.ClientId = context.GetInput("OAuthClientId");
+			tokens.ClientSecret = context.GetInput("OAuthClientSecret");
+			tokens.RedirectUri = ErrorContext.YI(context.GetInput("redirect_uri"), ErrorContext.YI(context.GetInput("CallbackURL"), "urn:ietf:wg:oauth:2.0:oob"));
+			tokens.Code = ErrorContext.YI(context.GetInput("code"), context.GetInput("Verifier"));
+			tokens.RefreshToken = ErrorContext.YI(context.GetInput("refreshToken"), context.GetInput("OAuthRefreshToken"));
+			tokens.ProxyServer = context.GetInput("ProxyServer");
+			tokens.ProxyPort = ErrorContext.YD(context.GetInput("ProxyPort"), 80);
+			tokens.options.p("scope", ErrorContext.YI(context.GetInput("scope"), "https://www.googleapis.com/auth/spreadsheets https://www.googleapis.com/auth/drive"));
+			tokens.options.p("response_type", ErrorContext.YI(context.GetInput("response_type"), "CODE").ToLowerInvariant());
+			tokens.options.p("access_type", ErrorContext.YI(context.GetInput("access_type"), "OFFLINE").ToLowerInvariant());
+			tokens.options.p("approval_prompt", ErrorContext.YI(context.GetInput("approval_prompt"), "AUTO").ToLowerInvariant());
+			if (!ErrorContext.fY(context.GetInput("State"))) tokens.options.p("state", context.GetInput("State"));
 			return tokens;
 		}
 

@@ -238,7 +238,7 @@ namespace GoogleSheets {
 	/// <summary>The event of a connection whose entries were let go: the run's log takes its id.</summary>
 	internal class ConnectionIdEvent : IApiMethod {
 		public void Execute(IRequestContext context) {
-			context.Log("connectionid", context.HY("connectionid"));
+			context.Log("connectionid", context.GetInput("connectionid"));
 		}
 	}
 

@@ -10,9 +10,9 @@ namespace GoogleSheets {
 	/// with a listener, aZ giving its rows one at a time while it runs).
 	/// </summary>
 	internal interface IRequestContext {
-		string HY(string name);
-		string aS(string name, int index);
-		int Ha(string name);
+		string GetInput(string name);
+		string GetInput(string name, int index);
+		int GetInputCount(string name);
 		void ar(string name, string value);
 		void PushOutput();
 		Item GetInputItem();

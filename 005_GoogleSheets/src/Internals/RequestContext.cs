@@ -26,10 +26,10 @@ namespace GoogleSheets {
 			this.listener = listener;
 		}
 
-		public string HY(string name) { return input.Hr(name); }
-		public string aS(string name, int index) { return input.Yk(name, index); }
+		public string GetInput(string name) { return input.Hr(name); }
+		public string GetInput(string name, int index) { return input.Yk(name, index); }
 		/// <summary>How many values an input has.</summary>
-		public int Ha(string name) { return input.HG(name); }
+		public int GetInputCount(string name) { return input.HG(name); }
 		public void ar(string name, string value) { current.YT(name, value); }
 		public Item GetInputItem() { return input; }
 		public Item GetOutputItem() { return current; }
