@@ -80,14 +80,14 @@ namespace GoogleSheets
 			{
 				// The edit link href becomes the aclid; the delete and update operations take that
 				// value as their target.
-				l.ar("aclid", xpath.GetValue("/entry/link[@rel='edit']", "href"));
-				l.ar("updated", xpath.GetValue("/entry/updated", null));
-				l.ar("title", xpath.GetValue("/entry/title", null));
-				l.ar("role", xpath.GetValue("/entry/gAcl:role", "value"));
-				l.ar("scope", xpath.GetValue("/entry/gAcl:scope", "value"));
-				l.ar("type", xpath.GetValue("/entry/gAcl:scope", "type"));
+				l.AddOutput("aclid", xpath.GetValue("/entry/link[@rel='edit']", "href"));
+				l.AddOutput("updated", xpath.GetValue("/entry/updated", null));
+				l.AddOutput("title", xpath.GetValue("/entry/title", null));
+				l.AddOutput("role", xpath.GetValue("/entry/gAcl:role", "value"));
+				l.AddOutput("scope", xpath.GetValue("/entry/gAcl:scope", "value"));
+				l.AddOutput("type", xpath.GetValue("/entry/gAcl:scope", "type"));
 				
-				l.ar("success", "True");
+				l.AddOutput("success", "True");
 				l.Log(scope + " added success", null);
 			}
 		}

@@ -41,7 +41,7 @@ namespace GoogleSheets
 			{
 				acl = SendRequestWithVersion(GoogleServiceBase.DeleteAction, null, s, uri, "3.0");
 				// Success is recorded only if the DELETE returned without throwing.
-				l.ar("success", "true");
+				l.AddOutput("success", "true");
 				l.Log("Delete " + titleValue, null);
 			}
 			catch (ApiException ex)

@@ -66,12 +66,12 @@ namespace GoogleSheets
 			{
 				// Each set of values is attached to entry i before aG closes that row, so all six
 				// outputs must be set ahead of it.
-				l.ar("aclid", xpath.GetValue(nodePath + "[" + i + "]" + "/link[@rel='edit']", "href"));
-				l.ar("updated", xpath.GetValue(nodePath + "[" + i + "]" + "/updated", null));
-				l.ar("title", xpath.GetValue(nodePath + "[" + i + "]" + "/title", null));
-				l.ar("role", xpath.GetValue(nodePath + "[" + i + "]" + "/gAcl:role", "value"));
-				l.ar("scope", xpath.GetValue(nodePath + "[" + i + "]" + "/gAcl:scope", "value"));
-				l.ar("type", xpath.GetValue(nodePath + "[" + i + "]" + "/gAcl:scope", "type"));
+				l.AddOutput("aclid", xpath.GetValue(nodePath + "[" + i + "]" + "/link[@rel='edit']", "href"));
+				l.AddOutput("updated", xpath.GetValue(nodePath + "[" + i + "]" + "/updated", null));
+				l.AddOutput("title", xpath.GetValue(nodePath + "[" + i + "]" + "/title", null));
+				l.AddOutput("role", xpath.GetValue(nodePath + "[" + i + "]" + "/gAcl:role", "value"));
+				l.AddOutput("scope", xpath.GetValue(nodePath + "[" + i + "]" + "/gAcl:scope", "value"));
+				l.AddOutput("type", xpath.GetValue(nodePath + "[" + i + "]" + "/gAcl:scope", "type"));
 				l.Log("Item #" + i, null);
 			}
 		}

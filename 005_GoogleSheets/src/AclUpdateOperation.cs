@@ -116,14 +116,14 @@ namespace GoogleSheets
 			// now we parse the information we just added and store it to be returned as output
 			if(xpath.GetCurrentContent().Equals("entry"))
 			{
-				l.ar("aclid", xpath.GetValue("/entry/link[@rel='edit']", "href"));
-				l.ar("updated", xpath.GetValue("/entry/updated", null));
-				l.ar("title", xpath.GetValue("/entry/title", null));
-				l.ar("role", xpath.GetValue("/entry/gAcl:role", "value"));
-				l.ar("scope", xpath.GetValue("/entry/gAcl:scope", "value"));
-				l.ar("type", xpath.GetValue("/entry/gAcl:scope", "type"));
+				l.AddOutput("aclid", xpath.GetValue("/entry/link[@rel='edit']", "href"));
+				l.AddOutput("updated", xpath.GetValue("/entry/updated", null));
+				l.AddOutput("title", xpath.GetValue("/entry/title", null));
+				l.AddOutput("role", xpath.GetValue("/entry/gAcl:role", "value"));
+				l.AddOutput("scope", xpath.GetValue("/entry/gAcl:scope", "value"));
+				l.AddOutput("type", xpath.GetValue("/entry/gAcl:scope", "type"));
 				
-				l.ar("success", "True");
+				l.AddOutput("success", "True");
 				l.Log(scope + " updated success", null);
 			}
 		}

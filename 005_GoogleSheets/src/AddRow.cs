@@ -56,8 +56,8 @@ if(response.StartsWith("<?xml")){
 	RssDataQuery query=null;
 	query = new RssDataQuery( context, response);
 	// The edit link of the new row is returned so the row can be updated or deleted later.
-	context.ar("rowlink", query.GetValue("/entry/link[@rel='edit']","href"));
-	context.ar("success", "true");
+	context.AddOutput("rowlink", query.GetValue("/entry/link[@rel='edit']","href"));
+	context.AddOutput("success", "true");
 	context.Log("Row added.", null);
 }
 else throw new ParameterMissingException(response);

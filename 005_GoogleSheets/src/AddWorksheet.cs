@@ -52,7 +52,7 @@ string response = this.SendRequestWithVersion(InsertAction, entryXml, authToken,
 if(response.StartsWith("<?xml")){
 	RssDataQuery query = null;
 	query = new RssDataQuery( context, response);
-	context.ar("success", "true");
+	context.AddOutput("success", "true");
 	context.Log("Worksheet added.", null);
 }
 else throw new ParameterMissingException(response);

@@ -105,28 +105,28 @@ namespace GoogleSheets {
 			try {
 				while(columnEnumerator.MoveNext()) {
 					ColumnDescriptor column=columnEnumerator.Current;
-					P.ar("TableName",((OperationContext)this).M);
-					P.ar("IsKey",""+column.HasKeyFlag());
-					P.ar("IsReadOnly",""+column.HasReadOnlyFlag());
-					P.ar("IsRequired",""+column.HasSearchableFlag());
-					P.ar("ColumnName",column.GetName());
-					P.ar("DataTypeName",column.GetDataType());
-					P.ar("IsPseudoColumn",""+column.HasRequiredFlag());
-					P.ar("other:internalname",column.GetLabel());
-					P.ar("other:filterable",""+column.IsHiddenFlag());
-					P.ar("other:filtername",column.GetDefaultValue());
-					P.ar("other:aggregate",column.GetDescription());
-					P.ar("Description",column.GetFormat());
-					P.ar("Values",column.GetAlias());
-					P.ar("References",column.GetValue());
+					P.AddOutput("TableName",((OperationContext)this).M);
+					P.AddOutput("IsKey",""+column.HasKeyFlag());
+					P.AddOutput("IsReadOnly",""+column.HasReadOnlyFlag());
+					P.AddOutput("IsRequired",""+column.HasSearchableFlag());
+					P.AddOutput("ColumnName",column.GetName());
+					P.AddOutput("DataTypeName",column.GetDataType());
+					P.AddOutput("IsPseudoColumn",""+column.HasRequiredFlag());
+					P.AddOutput("other:internalname",column.GetLabel());
+					P.AddOutput("other:filterable",""+column.IsHiddenFlag());
+					P.AddOutput("other:filtername",column.GetDefaultValue());
+					P.AddOutput("other:aggregate",column.GetDescription());
+					P.AddOutput("Description",column.GetFormat());
+					P.AddOutput("Values",column.GetAlias());
+					P.AddOutput("References",column.GetValue());
 					// ColumnSize is written only when one was read; -1 means unknown.
 					if(column.GetOrdinal()>-1) {
-						P.ar("ColumnSize",""+column.GetOrdinal());
+						P.AddOutput("ColumnSize",""+column.GetOrdinal());
 					}
 					KeyEnumerator extraKeys=column.GetExtras().F();
 					while(extraKeys.HS()) {
 						string key=(string)extraKeys.HQ();
-						P.ar(key,(string)column.GetExtras().O(key));
+						P.AddOutput(key,(string)column.GetExtras().O(key));
 					}
 					// Ends one output row per column.
 					P.PushOutput();

@@ -35,9 +35,9 @@ namespace GoogleSheets {
             if (eventType.IsCustom()) {
                 // Custom events write two outputs, the type name and the date, under the shared
                 // keys "event_customtype#" and "event_custom#".
-                context.ar("event_customtype#", eventType.GetValue());
-                context.ar("event_custom#", startTime);
-            } else { context.ar("event_" + eventType.GetValue().ToLower() + "#", startTime); }
+                context.AddOutput("event_customtype#", eventType.GetValue());
+                context.AddOutput("event_custom#", startTime);
+            } else { context.AddOutput("event_" + eventType.GetValue().ToLower() + "#", startTime); }
         }
     }
     internal sealed class UserDefinedField {
@@ -54,7 +54,7 @@ namespace GoogleSheets {
 
         public string GetKey() { string result = key; return result; }
 
-        public void WriteProperties(IRequestContext context) { context.ar("userdefinedname#", key); context.ar("userdefinedvalue#", value); }
+        public void WriteProperties(IRequestContext context) { context.AddOutput("userdefinedname#", key); context.AddOutput("userdefinedvalue#", value); }
     }
     internal sealed class ExtendedProperty {
         private string name = "";
@@ -65,7 +65,7 @@ namespace GoogleSheets {
 
         public string GetName() { string result = name; return result; }
 
-        public void WriteProperties(IRequestContext context) { context.ar("extendedpropertyname#", name); context.ar("extendedpropertyvalue#", value); }
+        public void WriteProperties(IRequestContext context) { context.AddOutput("extendedpropertyname#", name); context.AddOutput("extendedpropertyvalue#", value); }
 
         /// <summary>
         /// A KeyValuePair property is written as an escaped value attribute. Any other type places
@@ -441,16 +441,16 @@ namespace GoogleSheets {
             Reader.oT(response);
             // The "success" output is set to "true" once the response has been loaded. It is
             // written before the links are read.
-            context.ar("success", "true");
+            context.AddOutput("success", "true");
             // A single one-element buffer is reused for both lookups. If the edit lookup does not
             // write into it, "editlink" repeats the self link's value.
             string[] link = new string[1];
             // XPath picks the href of the entry's link whose rel is "self". The next lookup does
             // the same for rel "edit".
             TryReadFirstValue("/entry/link[@rel=\"self\"]", "href", link);
-            context.ar("selflink", link[0]);
+            context.AddOutput("selflink", link[0]);
             TryReadFirstValue("/entry/link[@rel=\"edit\"]", "href", link);
-            context.ar("editlink", link[0]);
+            context.AddOutput("editlink", link[0]);
             this.j();
         }
 

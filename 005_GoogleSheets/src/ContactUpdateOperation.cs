@@ -431,7 +431,7 @@ namespace GoogleSheets
 			this.Reader.oc(true);
 			this.Reader.ow("CacheContent=true");
 			this.Reader.oT(response);
-			context.ar("success", "true");
+			context.AddOutput("success", "true");
 			this.ParseFeed(context, ContactsFeedClient.KindContact, false);
 		}
 

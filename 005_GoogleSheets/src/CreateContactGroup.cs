@@ -60,7 +60,7 @@ namespace GoogleSheets
       Reader.oT(response);
 
       // success
-      context.ar("success","true");
+      context.AddOutput("success","true");
 
       // set the links into the output column
       selfLinkPath="/entry/link[@rel=\"self\"]";
@@ -69,9 +69,9 @@ namespace GoogleSheets
       // and before the next read overwrites the slot.
       linkValue=new string[1];
       TryReadFirstValue(selfLinkPath,"href",linkValue);
-      context.ar("selflink",linkValue[0]);
+      context.AddOutput("selflink",linkValue[0]);
       TryReadFirstValue(editLinkPath,"href",linkValue);
-      context.ar("editlink",linkValue[0]);
+      context.AddOutput("editlink",linkValue[0]);
 
       j();
     }

@@ -73,7 +73,7 @@ namespace GoogleSheets
 				if (!flag)
 				{
 					// The next link carries the URL and the new offset joined by "|".
-					context.ar("rows@next", requestUrl + "|" + (pageCount + resultsSoFar));
+					context.AddOutput("rows@next", requestUrl + "|" + (pageCount + resultsSoFar));
 				}
 			}
 			context.PushOutput();

@@ -41,7 +41,7 @@ catch(ApiException error){ if(!ErrorContext.fY(response)) throw new ParameterMis
 if(!ErrorContext.fY(response))
 throw new ParameterMissingException(response);
 else{
-context.ar("success", "true");
+context.AddOutput("success", "true");
 context.Log("Row deleted.", null);
 
 }

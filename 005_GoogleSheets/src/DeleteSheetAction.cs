@@ -55,7 +55,7 @@ namespace GoogleSheets {
       /// </summary>
       public void OnResponse(Item oDResultOfFirstNode) {
             OlE_caller.GetOutputItem().HJ("*");
-            OlE_caller.ar("Success", "true");
+            OlE_caller.AddOutput("Success", "true");
             OlE_caller.PushOutput();
          }
    }

@@ -60,7 +60,7 @@ namespace GoogleSheets
             }
             
             // Set the output parameters on the table.
-            context.ar("success", ErrorContext.fx(this.ResponseText.Equals("HTTP/1.1 204 No Content")));
+            context.AddOutput("success", ErrorContext.fx(this.ResponseText.Equals("HTTP/1.1 204 No Content")));
             
             context.Log("Delete Task " + taskId, (Hashtable) null);
         }

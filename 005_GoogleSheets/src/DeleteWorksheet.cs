@@ -63,7 +63,7 @@ string response =  SendRequestWithHeadersVersion(DeleteAction,null, authToken,wo
 if(!ErrorContext.fY(response))
 throw new ParameterMissingException(response);
 else{
-context.ar("success", "true");
+context.AddOutput("success", "true");
 context.Log("Worksheet deleted.", null);
 
 }

@@ -87,24 +87,24 @@ namespace GoogleSheets
 			parent = "/entry";
 			// parse the document we got in response
 			xpath = new RssDataQuery(l, response);
-			l.ar("title", xpath.GetValue(parent + "/title", null));
-			l.ar("id", xpath.GetValue(parent + "/id", null));
+			l.AddOutput("title", xpath.GetValue(parent + "/title", null));
+			l.AddOutput("id", xpath.GetValue(parent + "/id", null));
 			// The id is also published under rss:guid, and the alternate link under rss:link, for
 			// feed-style consumers.
-			l.ar("rss:guid", xpath.GetValue(parent + "/id", null));
-			l.ar("pdflink", xpath.GetValue(parent + "/content", "src"));
+			l.AddOutput("rss:guid", xpath.GetValue(parent + "/id", null));
+			l.AddOutput("pdflink", xpath.GetValue(parent + "/content", "src"));
 			
 			// Label values are taken from every category in the labels scheme and written under
 			// "label".
 			xpath.GetValueFromResponse("label", parent + "/category[@scheme='http://schemas.google.com/g/2005/labels']", "@label");
 			
 			
-			l.ar("kind", xpath.GetValue(parent + "/category[@scheme='http://schemas.google.com/g/2005#kind']", "label"));
-			l.ar("acllink", xpath.GetValue(parent + "/gd:feedLink[@rel='http://schemas.google.com/acl/2007#accessControlList']", "href"));
-			l.ar("weblink", xpath.GetValue(parent + "/link[@rel='alternate']", "href"));
-			l.ar("rss:link", xpath.GetValue(parent + "/link[@rel='alternate']", "href"));
+			l.AddOutput("kind", xpath.GetValue(parent + "/category[@scheme='http://schemas.google.com/g/2005#kind']", "label"));
+			l.AddOutput("acllink", xpath.GetValue(parent + "/gd:feedLink[@rel='http://schemas.google.com/acl/2007#accessControlList']", "href"));
+			l.AddOutput("weblink", xpath.GetValue(parent + "/link[@rel='alternate']", "href"));
+			l.AddOutput("rss:link", xpath.GetValue(parent + "/link[@rel='alternate']", "href"));
 			
-			l.ar("success", "true");
+			l.AddOutput("success", "true");
 			l.Log("Document created", null);
 		}
 

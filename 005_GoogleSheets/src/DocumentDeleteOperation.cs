@@ -77,9 +77,9 @@ namespace GoogleSheets
 			}
 			
 			// The outputs echo the inputs, with empty strings in place of missing values.
-			l.ar("name", name  ??  "");
-			l.ar("id", id  ??  "");
-			l.ar("success", "true");
+			l.AddOutput("name", name  ??  "");
+			l.AddOutput("id", id  ??  "");
+			l.AddOutput("success", "true");
 			l.Log("Document deleted", null);
 		}
 

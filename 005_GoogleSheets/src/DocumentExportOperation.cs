@@ -172,10 +172,10 @@ namespace GoogleSheets
 			}
 			// size is the length in characters of the response string, which can differ from the
 			// number of bytes written.
-			l.ar("size", response.Length  +  "");
-			l.ar("format", l.GetInput("format"));
-			l.ar("localfile", l.GetInput("localfile"));
-			l.ar("success", "true");
+			l.AddOutput("size", response.Length  +  "");
+			l.AddOutput("format", l.GetInput("format"));
+			l.AddOutput("localfile", l.GetInput("localfile"));
+			l.AddOutput("success", "true");
 			l.Log("Document exported", null);
 		}
 

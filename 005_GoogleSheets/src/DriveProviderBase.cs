@@ -187,22 +187,22 @@ namespace GoogleSheets {
       // Set values
       string id = Connection.Rw(x);
       bool folder = (Connection.AI(x) == 1);
-      Config.ar("Id",             id);
-      Config.ar("Name",           Connection.RD(x));
-      Config.ar("Description",    Connection.Rg(x));
-      Config.ar("Extension",      Connection.RN(x));
-      Config.ar("MIMEType",       Connection.Rx(x));
-      Config.ar("CreatedTime",    Connection.RS(x));
-      Config.ar("ModifiedTime",   Connection.Rl(x));
-      Config.ar("Size",           ErrorContext.ff(Connection.RZ(x)));
-      Config.ar("OwnerName",      Connection.Rq(x));
-      Config.ar("OwnerEmail",     Connection.Ru(x));
-      Config.ar("Folder",         folder ? "TRUE" : "FALSE");
-      Config.ar("Starred",        ErrorContext.fx(Connection.AY(x)));
-      Config.ar("Trashed",        ErrorContext.fx(Connection.AA(x)));
-      Config.ar("Viewed",         ErrorContext.fx(Connection.Ae(x)));
-      Config.ar("ParentIds",      Connection.Rm(x));
-      Config.ar("TeamDriveId",    Connection.AR(x));
+      Config.AddOutput("Id",             id);
+      Config.AddOutput("Name",           Connection.RD(x));
+      Config.AddOutput("Description",    Connection.Rg(x));
+      Config.AddOutput("Extension",      Connection.RN(x));
+      Config.AddOutput("MIMEType",       Connection.Rx(x));
+      Config.AddOutput("CreatedTime",    Connection.RS(x));
+      Config.AddOutput("ModifiedTime",   Connection.Rl(x));
+      Config.AddOutput("Size",           ErrorContext.ff(Connection.RZ(x)));
+      Config.AddOutput("OwnerName",      Connection.Rq(x));
+      Config.AddOutput("OwnerEmail",     Connection.Ru(x));
+      Config.AddOutput("Folder",         folder ? "TRUE" : "FALSE");
+      Config.AddOutput("Starred",        ErrorContext.fx(Connection.AY(x)));
+      Config.AddOutput("Trashed",        ErrorContext.fx(Connection.AA(x)));
+      Config.AddOutput("Viewed",         ErrorContext.fx(Connection.Ae(x)));
+      Config.AddOutput("ParentIds",      Connection.Rm(x));
+      Config.AddOutput("TeamDriveId",    Connection.AR(x));
 
       if(folder && 
          !ErrorContext.Ys(Config.GetInput("skipChildren"), false)
@@ -222,8 +222,8 @@ namespace GoogleSheets {
         }
       }
 
-      Config.ar("ChildIds",   ErrorContext.fY(child_ids.ToString()) ? null : child_ids.ToString());
-      Config.ar("ChildLinks", ErrorContext.fY(child_links.ToString()) ? null : child_links.ToString());
+      Config.AddOutput("ChildIds",   ErrorContext.fY(child_ids.ToString()) ? null : child_ids.ToString());
+      Config.AddOutput("ChildLinks", ErrorContext.fY(child_links.ToString()) ? null : child_links.ToString());
     }
 
     internal void WriteTeamDriveMetadata(int x) {
@@ -255,10 +255,10 @@ namespace GoogleSheets {
           }
         }
       }
-      Config.ar("Id",           Connection.Ab(x));
-      Config.ar("Name",         Connection.AC(x));
-      Config.ar("Capabilities", capList.ToString());
-      Config.ar("CreatedTime",  Connection.Av(x));
+      Config.AddOutput("Id",           Connection.Ab(x));
+      Config.AddOutput("Name",         Connection.AC(x));
+      Config.AddOutput("Capabilities", capList.ToString());
+      Config.AddOutput("CreatedTime",  Connection.Av(x));
     }
 
     /* Helper function to turn decimals into binary string format. */
@@ -393,11 +393,11 @@ namespace GoogleSheets {
       id = Connection.RI(0);
 
       if(!ErrorContext.fY(id)) {
-        context.ar("Success", "TRUE");
-        context.ar("PermissionId", id);
-        context.ar("ResourceId", this.ResourceId);
+        context.AddOutput("Success", "TRUE");
+        context.AddOutput("PermissionId", id);
+        context.AddOutput("ResourceId", this.ResourceId);
       } else {
-        context.ar("Success", "FALSE");
+        context.AddOutput("Success", "FALSE");
       }
 
        // Return the result
@@ -430,7 +430,7 @@ namespace GoogleSheets {
         this.LogResponse();
       }
 
-      context.ar("Id", id);
+      context.AddOutput("Id", id);
 
        // Return the result
       context.PushOutput();
@@ -487,10 +487,10 @@ namespace GoogleSheets {
       }
 
       if(!ErrorContext.fY(newId)) {
-        context.ar("Success", "TRUE");
-        context.ar("Id", newId);
+        context.AddOutput("Success", "TRUE");
+        context.AddOutput("Id", newId);
       } else {
-        context.ar("Success", "FALSE");
+        context.AddOutput("Success", "FALSE");
       }
 
        // Return the result
@@ -551,10 +551,10 @@ namespace GoogleSheets {
       }
 
       if(!ErrorContext.fY(newId)) {
-        context.ar("Success", "TRUE");
-        context.ar("Id", newId);
+        context.AddOutput("Success", "TRUE");
+        context.AddOutput("Id", newId);
       } else {
-        context.ar("Success", "FALSE");
+        context.AddOutput("Success", "FALSE");
       }
 
        // Return the result
@@ -594,7 +594,7 @@ namespace GoogleSheets {
         this.LogResponse();
       }
 
-      context.ar("Success", "TRUE");
+      context.AddOutput("Success", "TRUE");
       context.PushOutput();
     }
   }
@@ -627,7 +627,7 @@ namespace GoogleSheets {
         this.LogResponse();
       }
 
-      context.ar("Success", "TRUE");
+      context.AddOutput("Success", "TRUE");
       context.PushOutput();
     }
   }
@@ -660,7 +660,7 @@ namespace GoogleSheets {
         this.LogResponse();
       }
 
-      context.ar("Success", "TRUE");
+      context.AddOutput("Success", "TRUE");
       context.PushOutput();
     }
   }
@@ -695,13 +695,13 @@ namespace GoogleSheets {
 
       if(Connection.E().Length > 0) {
         if(context.GetInput("Encoding").Equals("NONE")) {
-          context.ar("FileData", ErrorContext.aQ(Connection.E()));
+          context.AddOutput("FileData", ErrorContext.aQ(Connection.E()));
         } else if(context.GetInput("Encoding").Equals("BASE64")) {
-          context.ar("FileData", ErrorContext.aU(Connection.E()));
+          context.AddOutput("FileData", ErrorContext.aU(Connection.E()));
         }
       }
 
-      context.ar("Success", "TRUE");
+      context.AddOutput("Success", "TRUE");
       context.PushOutput();
     }
   }
@@ -738,10 +738,10 @@ namespace GoogleSheets {
       }
 
       if(!ErrorContext.fY(newId)) {
-        context.ar("Success", "TRUE");
-        context.ar("Id", newId);
+        context.AddOutput("Success", "TRUE");
+        context.AddOutput("Id", newId);
       } else {
-        context.ar("Success", "FALSE");
+        context.AddOutput("Success", "FALSE");
       }
       context.PushOutput();
     }
@@ -778,8 +778,8 @@ namespace GoogleSheets {
         this.LogResponse();
       }
 
-      context.ar("Success", ErrorContext.fY(id) ? "FALSE" : "TRUE");
-      context.ar("Id", ErrorContext.YI(id, this.ResourceId));
+      context.AddOutput("Success", ErrorContext.fY(id) ? "FALSE" : "TRUE");
+      context.AddOutput("Id", ErrorContext.YI(id, this.ResourceId));
       context.PushOutput();
     }
   }
@@ -874,20 +874,20 @@ namespace GoogleSheets {
           allow = Connection.RY(x) ? "true" : "false";
         }
 
-        context.ar("PermissionId",      Connection.RI(x));
-        context.ar("ResourceId",        this.ResourceId);
-        context.ar("Role",              role);
-        context.ar("Type",              type);
-        context.ar("EmailAddress",      Connection.RA(x));
-        context.ar("Domain",            Connection.RR(x));
-        context.ar("AllowFileDiscovery",allow);
+        context.AddOutput("PermissionId",      Connection.RI(x));
+        context.AddOutput("ResourceId",        this.ResourceId);
+        context.AddOutput("Role",              role);
+        context.AddOutput("Type",              type);
+        context.AddOutput("EmailAddress",      Connection.RA(x));
+        context.AddOutput("Domain",            Connection.RR(x));
+        context.AddOutput("AllowFileDiscovery",allow);
 
         if(x + 1 == Connection.m() && !ErrorContext.fY(nextPageToken) && 
            !ErrorContext.YP(nextPageToken, context.GetInput("OldPageToken"))
         ) {
-          context.ar("NextPageToken",  nextPageToken);
-          context.ar("ResultsSoFar",   (resultsSoFar).ToString());
-          context.ar("OldPageToken",   nextPageToken);
+          context.AddOutput("NextPageToken",  nextPageToken);
+          context.AddOutput("ResultsSoFar",   (resultsSoFar).ToString());
+          context.AddOutput("OldPageToken",   nextPageToken);
         }
 
         context.PushOutput();
@@ -966,9 +966,9 @@ namespace GoogleSheets {
         if(x + 1 == Connection.q() && (!(resultsSoFar >= limit && limit != -1)) && !ErrorContext.fY(nextPageToken) && 
            !ErrorContext.YP(nextPageToken, context.GetInput("OldPageToken"))
         ) {
-          context.ar("NextPageToken",  nextPageToken);
-          context.ar("ResultsSoFar",   (resultsSoFar).ToString());
-          context.ar("OldPageToken",   nextPageToken);
+          context.AddOutput("NextPageToken",  nextPageToken);
+          context.AddOutput("ResultsSoFar",   (resultsSoFar).ToString());
+          context.AddOutput("OldPageToken",   nextPageToken);
         }
 
         context.PushOutput();
@@ -1031,9 +1031,9 @@ namespace GoogleSheets {
            !ErrorContext.fY(nextPageToken) && 
            !ErrorContext.YP(nextPageToken, context.GetInput("OldPageToken"))
         ) {
-          context.ar("NextPageToken",  nextPageToken);
-          context.ar("ResultsSoFar",   (resultsSoFar).ToString());
-          context.ar("OldPageToken",   nextPageToken);
+          context.AddOutput("NextPageToken",  nextPageToken);
+          context.AddOutput("ResultsSoFar",   (resultsSoFar).ToString());
+          context.AddOutput("OldPageToken",   nextPageToken);
         }
 
         context.PushOutput();

@@ -42,7 +42,7 @@ namespace GoogleSheets
 			// text.
 			if (this.StatusCode == 200)
 			{
-				context.ar("success", "true");
+				context.AddOutput("success", "true");
 			}
 			else
 			{

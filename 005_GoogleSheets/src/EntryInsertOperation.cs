@@ -38,7 +38,7 @@ namespace GoogleSheets
 				}
 				throw new ParameterMissingException(ex);
 			}
-			context.ar("success", "true");
+			context.AddOutput("success", "true");
 			this.WriteFeedOutputs(context, "New entry inserted", null, response);
 		}
 

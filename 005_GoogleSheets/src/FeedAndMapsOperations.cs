@@ -172,7 +172,7 @@ namespace GoogleSheets
 			}
 
 			// Only reached when the update request did not throw.
-			currentOperationState.ar("success", "true");
+			currentOperationState.AddOutput("success", "true");
 			this.WriteFeedOutputs(currentOperationState, "Entry updated", null, insertURL);    
 		}
 
@@ -419,13 +419,13 @@ namespace GoogleSheets
                     // numbered Id 1 to 7.
                     for (step = 1; step <= stepCount; step++)
                     {
-                        currentOperationState.ar("duration", duration);
-                        currentOperationState.ar("distance", distance);
-                        currentOperationState.ar("start_address", start_address);
-                        currentOperationState.ar("end_address", end_address);
-                        currentOperationState.ar("start_location", start_location);
-                        currentOperationState.ar("end_location", end_location);
-                        currentOperationState.ar("travel_mode", mode);
+                        currentOperationState.AddOutput("duration", duration);
+                        currentOperationState.AddOutput("distance", distance);
+                        currentOperationState.AddOutput("start_address", start_address);
+                        currentOperationState.AddOutput("end_address", end_address);
+                        currentOperationState.AddOutput("start_location", start_location);
+                        currentOperationState.AddOutput("end_location", end_location);
+                        currentOperationState.AddOutput("travel_mode", mode);
 
                         html_instructions = utils.GetValue("/DirectionsResponse/route[" + i + "]/leg[" + k + "]/step[" + step + "]/html_instructions", null);
                         step_distance = utils.GetValue("/DirectionsResponse/route[" + i + "]/leg[" + k + "]/step[" + step + "]/distance/text", null);
@@ -435,16 +435,16 @@ namespace GoogleSheets
                         step_end_location = utils.GetValue("/DirectionsResponse/route[" + i + "]/leg[" + k + "]/step[" + step + "]/end_location/lat", null) +
                             "," + utils.GetValue("/DirectionsResponse/route[" + i + "]/leg[" + k + "]/step[" + step + "]/end_location/lng", null);
 
-                        currentOperationState.ar("step_html_instructions", html_instructions);
-                        currentOperationState.ar("step_distance", step_distance);
-                        currentOperationState.ar("step_duration", step_duration);
-                        currentOperationState.ar("step_start_location", step_start_location);
-                        currentOperationState.ar("step_end_location", step_end_location);
+                        currentOperationState.AddOutput("step_html_instructions", html_instructions);
+                        currentOperationState.AddOutput("step_distance", step_distance);
+                        currentOperationState.AddOutput("step_duration", step_duration);
+                        currentOperationState.AddOutput("step_start_location", step_start_location);
+                        currentOperationState.AddOutput("step_end_location", step_end_location);
 
                         // The Id counter runs across all routes and legs, so Ids stay unique
                         // within one response even when alternatives are returned.
                         j += 1;
-                        currentOperationState.ar("Id", ErrorContext.fP(j));
+                        currentOperationState.AddOutput("Id", ErrorContext.fP(j));
 
                         // The row label restarts per route, so with alternatives two rows can
                         // share a label such as "Leg1 Step1"; the Id is the value that tells them
@@ -654,10 +654,10 @@ namespace GoogleSheets
                   origin_address = utils.GetValue("/DistanceMatrixResponse/origin_address[" + i + "]", null);
                   destination_address = utils.GetValue("/DistanceMatrixResponse/destination_address[" + j + "]", null);
                   
-                  currentOperationState.ar("origin_address", origin_address);
-                  currentOperationState.ar("destination_address", destination_address);
-                  currentOperationState.ar("duration", utils.GetValue("/DistanceMatrixResponse/row[" + i + "]/element[" + j + "]/duration/text", null));
-                  currentOperationState.ar("distance", utils.GetValue("/DistanceMatrixResponse/row[" + i + "]/element[" + j + "]/distance/text", null));
+                  currentOperationState.AddOutput("origin_address", origin_address);
+                  currentOperationState.AddOutput("destination_address", destination_address);
+                  currentOperationState.AddOutput("duration", utils.GetValue("/DistanceMatrixResponse/row[" + i + "]/element[" + j + "]/duration/text", null));
+                  currentOperationState.AddOutput("distance", utils.GetValue("/DistanceMatrixResponse/row[" + i + "]/element[" + j + "]/distance/text", null));
 			
                   // The row label is built from the two addresses, so repeated addresses in the
                   // input give repeated labels.

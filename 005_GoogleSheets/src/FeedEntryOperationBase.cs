@@ -47,7 +47,7 @@ namespace GoogleSheets
 				while (enumerator.HS())
 				{
 					string key = (string)enumerator.HQ();
-					context.ar(key, (string)attributes.O(key));
+					context.AddOutput(key, (string)attributes.O(key));
 				}
 				for (int i = 0; i < paths.R(); i++)
 				{
@@ -73,7 +73,7 @@ namespace GoogleSheets
 						while (attributeEnumerator.HS())
 						{
 							string key = (string)attributeEnumerator.HQ();
-							context.ar(key, (string)entryAttributes.O(key));
+							context.AddOutput(key, (string)entryAttributes.O(key));
 						}
 						ObjectList childPaths = this.DataRequest.SelectPaths(path, "");
 						for (int j = 0; j < childPaths.R(); j++)
@@ -88,13 +88,13 @@ namespace GoogleSheets
 							string key = (string)feedEnumerator.HQ();
 							if (!(feedValues.O(key) is ObjectList))
 							{
-								context.ar("feed_" + key, (string)feedValues.O(key));
+								context.AddOutput("feed_" + key, (string)feedValues.O(key));
 								continue;
 							}
 							ObjectList values = (ObjectList)feedValues.O(key);
 							for (int j = 0; j < values.R(); j++)
 							{
-								context.ar("feed_" + key + "#", (string)values.s(j));
+								context.AddOutput("feed_" + key + "#", (string)values.s(j));
 							}
 						}
 						context.Log(string.Concat(title, " ", entryCount), description);
@@ -143,7 +143,7 @@ namespace GoogleSheets
 				{
 					if (feedValues == null)
 					{
-						context.ar(ErrorContext.fl(namePrefix + name) + "#", value);
+						context.AddOutput(ErrorContext.fl(namePrefix + name) + "#", value);
 					}
 					else
 					{
@@ -181,7 +181,7 @@ namespace GoogleSheets
 					value = (string)attributes.O("href");
 					if (feedValues == null)
 					{
-						context.ar(ErrorContext.fl(namePrefix + name) + "#", value);
+						context.AddOutput(ErrorContext.fl(namePrefix + name) + "#", value);
 					}
 					else
 					{
@@ -208,7 +208,7 @@ namespace GoogleSheets
 				string attributeValue = (string)attributes.O(attributeName);
 				if (feedValues == null)
 				{
-					context.ar(ErrorContext.fl(name + "_" + attributeName) + "#", attributeValue);
+					context.AddOutput(ErrorContext.fl(name + "_" + attributeName) + "#", attributeValue);
 				}
 				else
 				{

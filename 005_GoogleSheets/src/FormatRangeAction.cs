@@ -106,7 +106,7 @@ namespace GoogleSheets {
 
       public void OnResponse(Item oDResultOfFirstNode) {
             this.olEContext.GetOutputItem().HJ("*");
-            this.olEContext.ar("Success", "true");
+            this.olEContext.AddOutput("Success", "true");
             this.olEContext.PushOutput();
          }
 

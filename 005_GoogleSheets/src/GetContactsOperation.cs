@@ -42,12 +42,12 @@ namespace GoogleSheets
             // With no contacts, the loop body never runs and the operation returns no rows.
             for (index = 0; index < session.A(); index++)
             {
-              context.ar("group", session.n(index));
-              context.ar("id", session.k(index));
-              context.ar("name", session.s(index));
-              context.ar("nickname", session.W(index));
+              context.AddOutput("group", session.n(index));
+              context.AddOutput("id", session.k(index));
+              context.AddOutput("name", session.s(index));
+              context.AddOutput("nickname", session.W(index));
               // subscription is written as its numeric code, 0 to 4, as listed in the description.
-              context.ar("subscription", "" + session.d(index));
+              context.AddOutput("subscription", "" + session.d(index));
               // Ends the current output row, so the five values above form one contact record.
               this.j();
             }

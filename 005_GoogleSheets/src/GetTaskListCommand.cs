@@ -57,7 +57,7 @@ namespace GoogleSheets
          String title = "";
          for (int i = 0; i < count; i++) {
             String value = this.JsonReader.h(i);
-            context.ar(this.JsonReader.g(i), value);
+            context.AddOutput(this.JsonReader.g(i), value);
 
             // The title is taken from the response rather than from the inputs, because this
             // command has no title input. The comparison is exact and case-sensitive.

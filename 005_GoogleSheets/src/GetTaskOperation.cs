@@ -75,7 +75,7 @@ namespace GoogleSheets
               // Set the output parameters on the table.
               string value = this.JsonReader.h(index);
               
-              context.ar(this.JsonReader.g(index), value);
+              context.AddOutput(this.JsonReader.g(index), value);
               // The title is kept only for the log line; if the reply has no title the log says
               // "Get Task " with nothing after it.
               flag = !this.JsonReader.g(index).Equals("title");

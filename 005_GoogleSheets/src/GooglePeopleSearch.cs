@@ -74,7 +74,7 @@ namespace GoogleSheets
 						{
 							string childName = this.h.g(child);
 							string childValue = this.h.h(child);
-							context.ar(name + childName, value + childValue);
+							context.AddOutput(name + childName, value + childValue);
 						}
 						// Navigates back to the person node so the outer property index stays
 						// valid for the next property.
@@ -98,7 +98,7 @@ namespace GoogleSheets
 								{
 									string childName = this.h.g(child);
 									string childValue = this.h.h(child);
-									context.ar(name + childName + "#", value + childValue);
+									context.AddOutput(name + childName + "#", value + childValue);
 								}
 								this.h.J("..");
 							}
@@ -116,7 +116,7 @@ namespace GoogleSheets
 								for (int child = 0; child < this.h.k(); child++)
 								{
 									string spokenLanguage = this.h.h(child);
-									context.ar("languagesspoken#", spokenLanguage);
+									context.AddOutput("languagesspoken#", spokenLanguage);
 								}
 								this.h.J("..");
 							}
@@ -124,12 +124,12 @@ namespace GoogleSheets
 							{
 								// Scalar properties are copied through under their JSON name
 								// unchanged.
-								context.ar(name, value);
+								context.AddOutput(name, value);
 							}
 						}
 					}
 				}
-				context.ar("nextpagetoken", nextPageToken);
+				context.AddOutput("nextpagetoken", nextPageToken);
 				// Closes the row for this person after all of its columns have been added. Every
 				// column added above belongs to this row.
 				context.Log("People " + item, null);

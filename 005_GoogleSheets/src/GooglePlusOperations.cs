@@ -113,7 +113,7 @@ namespace GoogleSheets
                           // The name is the three levels joined, plus "#" to mark a repeated
                           // field. For example, "access" + "items" + "type" gives
                           // "accessitemstype#".
-                          p.ar(childpath + childpath2 + childpath3 + "#", childval3);
+                          p.AddOutput(childpath + childpath2 + childpath3 + "#", childval3);
                         }
                         this.h.J("..");
                       }
@@ -139,13 +139,13 @@ namespace GoogleSheets
                             string childval5 = this.h.h(gb);
                             // The name joins four levels, for example "object" + "actor" + "image"
                             // + "url".
-                            p.ar(childpath + childpath2 + childpath4 + childpath5, childval5);
+                            p.AddOutput(childpath + childpath2 + childpath4 + childpath5, childval5);
                           }
                           this.h.J("..");
                         }
                         else
                         {
-                          p.ar(childpath + childpath2 + childpath4, childval4);
+                          p.AddOutput(childpath + childpath2 + childpath4, childval4);
                         }
                       }
                       this.h.J("..");
@@ -176,7 +176,7 @@ namespace GoogleSheets
                               // For example, "object" + "attachments" + "image" + "url" + "#"
                               // gives "objectattachmentsimageurl#". The middle part keeps the case
                               // of the reply's field name, so "fullImage" comes through as it is.
-                              p.ar(childpath + childpath2 + childpath5 + cpath6 + "#", cval6);
+                              p.AddOutput(childpath + childpath2 + childpath5 + cpath6 + "#", cval6);
                             }
                             this.h.J("..");
                           }
@@ -185,7 +185,7 @@ namespace GoogleSheets
                           {
                             // A plain attachment field, such as "id", gives
                             // "objectattachmentsid#".
-                            p.ar(childpath + childpath2 + childpath5 + "#", childval5);
+                            p.AddOutput(childpath + childpath2 + childpath5 + "#", childval5);
                           }
                         }
                         this.h.J("..");
@@ -195,7 +195,7 @@ namespace GoogleSheets
                       //otherwise, just set the value as output
                     else
                     {
-                      p.ar(childpath + childpath2, childval2);
+                      p.AddOutput(childpath + childpath2, childval2);
                     }
                   }
                   this.h.J("..");
@@ -203,12 +203,12 @@ namespace GoogleSheets
                   //otherwise, just set the value as output
                 else
                 {
-                  p.ar(childpath, childval);
+                  p.AddOutput(childpath, childval);
                 }
               }
               // Every row carries the same page token, so a caller can read it from any row to ask
               // for the next page.
-              p.ar("nextpagetoken", ytokenout);
+              p.AddOutput("nextpagetoken", ytokenout);
               //store the data in the result set
               p.Log("Activity " + i, null);
               // Steps back up from "./[i]" so that the next pass can address "./[i+1]" from the
@@ -415,13 +415,13 @@ namespace GoogleSheets
                         string childpath3 = this.h.g(i2);
                         string childval3 = this.h.h(i2);
 
-                        p.ar(childpath + childpath2 + childpath3, childval3);
+                        p.AddOutput(childpath + childpath2 + childpath3, childval3);
                       }
                       this.h.J("..");
                     }
                     else
                     {
-                      p.ar(childpath + childpath2, childval2);
+                      p.AddOutput(childpath + childpath2, childval2);
                     }
                   }
                   this.h.J("..");
@@ -441,7 +441,7 @@ namespace GoogleSheets
                       string childpath2 = this.h.g(z);
                       string childval2 = this.h.h(z);
 
-                      p.ar(childpath + childpath2 + "#", childval2);
+                      p.AddOutput(childpath + childpath2 + "#", childval2);
                     }
                     this.h.J("..");
                   }
@@ -449,11 +449,11 @@ namespace GoogleSheets
                 }
                 else
                 {
-                  p.ar(childpath, childval);
+                  p.AddOutput(childpath, childval);
                 }
               }
               // The same token is repeated on every comment row.
-              p.ar("nextpagetoken", ytokenout);
+              p.AddOutput("nextpagetoken", ytokenout);
               p.Log("Comment " + i, null);
               // Steps back up to the array level so that the next comment index resolves
               // correctly.
@@ -577,7 +577,7 @@ namespace GoogleSheets
 
                   // The name joins the two levels. For example, "name" + "givenName" gives
                   // "namegivenName".
-                  p.ar(childpath + childpath2, childval2);
+                  p.AddOutput(childpath + childpath2, childval2);
                 }
                 this.h.J("..");
               }
@@ -597,7 +597,7 @@ namespace GoogleSheets
                     string childpath2 = this.h.g(z);
                     string childval2 = this.h.h(z);
 
-                    p.ar(childpath + childpath2 + "#", childval2);
+                    p.AddOutput(childpath + childpath2 + "#", childval2);
                   }
                   this.h.J("..");
                 }
@@ -612,7 +612,7 @@ namespace GoogleSheets
                 for (int i2 = 0; i2 < this.h.k(); i2++)
                 {
                   string childpath2 = this.h.h(i2);
-                  p.ar("languagesspoken#", childpath2);
+                  p.AddOutput("languagesspoken#", childpath2);
                 }
                 
                 // Returns to the root so that the remaining top-level children keep their
@@ -622,7 +622,7 @@ namespace GoogleSheets
               }
               else
               {
-                p.ar(childpath, childval);
+                p.AddOutput(childpath, childval);
               }
             }
 

@@ -58,7 +58,7 @@ namespace GoogleSheets
          // assigned.
          for (int i = 0; i < count; i++) {
             String value = this.JsonReader.h(i);
-            context.ar(this.JsonReader.g(i), value);
+            context.AddOutput(this.JsonReader.g(i), value);
          }
          
          // The label uses the input title, not the one returned, so it reads "Insert List " plus

@@ -135,7 +135,7 @@ namespace GoogleSheets
               
               // Each root field of the created task becomes an output, so the new id and selflink
               // are returned to the caller.
-              context.ar(this.JsonReader.g(index), value);
+              context.AddOutput(this.JsonReader.g(index), value);
             }
             
             context.Log("Insert List " + title, (Hashtable) null);

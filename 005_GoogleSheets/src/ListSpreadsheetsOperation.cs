@@ -30,19 +30,19 @@ namespace GoogleSheets {
           string link = hashUt.GetValue(entryPath + "[" + index + "]/link[@rel='alternate']", "href");
           string id = hashUt.GetValue(entryPath + "[" + index + "]/id", null);
 
-          xml.ar("rss:link", link);
+          xml.AddOutput("rss:link", link);
           // The same alternate link is written to three outputs so that both the feed-style and
           // plain names are filled.
-          xml.ar("rss:guid", link);
-          xml.ar("weblink", link);
-          xml.ar("author_name", hashUt.GetValue(entryPath + "[" + index + "]/author/name", null));
-          xml.ar("author_email", hashUt.GetValue(entryPath + "[" + index + "]/author/email", null));
-          xml.ar("id", id);
+          xml.AddOutput("rss:guid", link);
+          xml.AddOutput("weblink", link);
+          xml.AddOutput("author_name", hashUt.GetValue(entryPath + "[" + index + "]/author/name", null));
+          xml.AddOutput("author_email", hashUt.GetValue(entryPath + "[" + index + "]/author/email", null));
+          xml.AddOutput("id", id);
           // The content src is the spreadsheet's worksheets feed, which ListWorksheetsOperation
           // accepts as its feedlink input.
-          xml.ar("feedlink", hashUt.GetValue(entryPath + "[" + index + "]/content", "src"));
-          xml.ar("name", title);
-          xml.ar("updated", hashUt.GetValue(entryPath + "[" + index + "]/updated", null));
+          xml.AddOutput("feedlink", hashUt.GetValue(entryPath + "[" + index + "]/content", "src"));
+          xml.AddOutput("name", title);
+          xml.AddOutput("updated", hashUt.GetValue(entryPath + "[" + index + "]/updated", null));
           xml.Log("Google spreadsheet " + title, null);
         }
         // The query path is reset before the next absolute lookup.

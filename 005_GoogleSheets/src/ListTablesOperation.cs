@@ -390,15 +390,15 @@ namespace GoogleSheets {
 
 		protected internal void EmitTable(bool useSimpleNames, SheetInfo sheet)
 		{
-			P.ar("TableName", GetUniqueTableName(sheet.TableName, tableNameCounts, useSimpleNames));
-			P.ar("other:SheetName", sheet.SheetTitle);
-			P.ar("other:RowCount", sheet.RowCount);
-			P.ar("other:ColumnCount", sheet.ColumnCount);
-			P.ar("other:SpreadsheetId", sheet.SpreadsheetId);
-			P.ar("other:SheetId", sheet.SheetId);
-			P.ar("other:Culture", sheet.Culture);
-			P.ar("other:Range", sheet.Range);
-			P.ar("other:IsUserDefine", ErrorContext.fx(sheet.IsUserDefined));
+			P.AddOutput("TableName", GetUniqueTableName(sheet.TableName, tableNameCounts, useSimpleNames));
+			P.AddOutput("other:SheetName", sheet.SheetTitle);
+			P.AddOutput("other:RowCount", sheet.RowCount);
+			P.AddOutput("other:ColumnCount", sheet.ColumnCount);
+			P.AddOutput("other:SpreadsheetId", sheet.SpreadsheetId);
+			P.AddOutput("other:SheetId", sheet.SheetId);
+			P.AddOutput("other:Culture", sheet.Culture);
+			P.AddOutput("other:Range", sheet.Range);
+			P.AddOutput("other:IsUserDefine", ErrorContext.fx(sheet.IsUserDefined));
 			P.PushOutput();
 		}
 

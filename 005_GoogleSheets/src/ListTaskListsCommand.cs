@@ -69,12 +69,12 @@ namespace GoogleSheets
             this.JsonReader.J("/json/items/[" + i + "]");
             for (int j = 0; j < this.JsonReader.k(); j++) {
                String value = this.JsonReader.h(j);
-               context.ar(this.JsonReader.g(j), value);
+               context.AddOutput(this.JsonReader.g(j), value);
             }
 
             // The token read before the loop is repeated on every row, so callers can continue
             // from any row.
-            context.ar("nextpagetoken", nextPageToken);
+            context.AddOutput("nextpagetoken", nextPageToken);
             // The label is "List " plus the 1-based index, for example "List 2".
             context.Log("List " + i, null);
             this.JsonReader.J("/json/items/[" + i + "]");

@@ -116,12 +116,12 @@ namespace GoogleSheets
             // Its field count can differ from one item to the next.
             for (int j = 0; j < this.JsonReader.k(); j++) {
                String value = this.JsonReader.h(j);
-               context.ar(this.JsonReader.g(j), value);
+               context.AddOutput(this.JsonReader.g(j), value);
             }
 
             // The token was read once, before the items, and is repeated on every row. Any row
             // therefore carries what is needed to request the following page.
-            context.ar("nextpagetoken", nextPageToken);
+            context.AddOutput("nextpagetoken", nextPageToken);
             // The row label is "Task " plus the 1-based index, so the third item is labelled "Task
             // 3".
             context.Log("Task " + i, null);

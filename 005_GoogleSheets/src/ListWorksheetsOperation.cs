@@ -68,18 +68,18 @@ namespace GoogleSheets {
           // feedName has been chosen.
           id = hashUt.GetValue(entryPath + "[" + index + "]/id", null);
 
-          xml.ar("id", id);
-          xml.ar("rss:guid", id);
-          xml.ar("sheetname", sheetName);
-          xml.ar("listfeed", hashUt.GetValue(entryPath + "[" + index + "]/content", "src"));
+          xml.AddOutput("id", id);
+          xml.AddOutput("rss:guid", id);
+          xml.AddOutput("sheetname", sheetName);
+          xml.AddOutput("listfeed", hashUt.GetValue(entryPath + "[" + index + "]/content", "src"));
           // The cells feed link is found by its rel value and can be passed straight to
           // RangeOperation as cellsfeed.
-          xml.ar("cellsfeed", hashUt.GetValue(entryPath + "[" + index + "]/link[@rel='http://schemas.google.com/spreadsheets/2006#cellsfeed']", "href"));
-          xml.ar("updated", hashUt.GetValue(entryPath + "[" + index + "]/updated", null));
-          xml.ar("rowcount", hashUt.GetValue(entryPath + "[" + index + "]/gs:rowCount", null));
-          xml.ar("colcount", hashUt.GetValue(entryPath + "[" + index + "]/gs:colCount", null));
-          xml.ar("visapilink", hashUt.GetValue(entryPath + "[" + index + "]/link[@rel='http://schemas.google.com/visualization/2008#visualizationApi']", "href"));
-          xml.ar("editlink", hashUt.GetValue(entryPath + "[" + index + "]/link[@rel='edit']", "href"));
+          xml.AddOutput("cellsfeed", hashUt.GetValue(entryPath + "[" + index + "]/link[@rel='http://schemas.google.com/spreadsheets/2006#cellsfeed']", "href"));
+          xml.AddOutput("updated", hashUt.GetValue(entryPath + "[" + index + "]/updated", null));
+          xml.AddOutput("rowcount", hashUt.GetValue(entryPath + "[" + index + "]/gs:rowCount", null));
+          xml.AddOutput("colcount", hashUt.GetValue(entryPath + "[" + index + "]/gs:colCount", null));
+          xml.AddOutput("visapilink", hashUt.GetValue(entryPath + "[" + index + "]/link[@rel='http://schemas.google.com/visualization/2008#visualizationApi']", "href"));
+          xml.AddOutput("editlink", hashUt.GetValue(entryPath + "[" + index + "]/link[@rel='edit']", "href"));
 
           xml.Log("Google worksheet #" + index, sheetName);
         }

@@ -65,9 +65,9 @@ namespace GoogleSheets
 
 		public virtual void WriteTokens(IRequestContext x, IOAuthSettings y)
 		{
-			x.ar("OAuthAccessToken", y.ad());
-			x.ar("OAuthRefreshToken", y.cc());
-			x.ar("ExpiresIn", "" + y.co());
+			x.AddOutput("OAuthAccessToken", y.ad());
+			x.AddOutput("OAuthRefreshToken", y.cc());
+			x.AddOutput("ExpiresIn", "" + y.co());
 			x.PushOutput();
 		}
 		public string GetDisplayName()

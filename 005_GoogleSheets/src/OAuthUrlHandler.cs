@@ -27,7 +27,7 @@ namespace GoogleSheets
 			this.ApplyOptions(c, strtokenset);
 			// This overload returns the URL rather than completing a sign-in.
 			var url = OAuthFlowRunner.F(strtokenset, c, true);
-			c.ar("url", url);
+			c.AddOutput("url", url);
 			c.PushOutput();
 		}
 

@@ -186,7 +186,7 @@ namespace GoogleSheets {
         for (j = firstCell; j <= LastColumn; j++) {
           string colName = "R" + i + "C" + j;
           object cellValue = CellRegistry.O(colName);
-          xml.ar(ColumnIndexToLetters(j - 1), (cellValue == null) ? "" : cellValue.ToString());
+          xml.AddOutput(ColumnIndexToLetters(j - 1), (cellValue == null) ? "" : cellValue.ToString());
         }
         xml.Log("row: " + i, null);
       }

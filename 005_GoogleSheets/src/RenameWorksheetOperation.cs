@@ -118,7 +118,7 @@ namespace GoogleSheets
             if (response.StartsWith("<?xml"))
             {
                 RssDataQuery result = new RssDataQuery(context, response);
-                context.ar("success", "true");
+                context.AddOutput("success", "true");
                 context.Log("Worksheet renamed.", null);
             }
             else

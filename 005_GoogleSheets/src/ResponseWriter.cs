@@ -41,7 +41,7 @@ namespace GoogleSheets
 				this.Request.GetOutputItem().He(true);
 				// TrimIncompleteCharacter drops a trailing partial character left by the chunked
 				// appends.
-				this.Request.ar(ResponseKey, this.content.TrimIncompleteCharacter());
+				this.Request.AddOutput(ResponseKey, this.content.TrimIncompleteCharacter());
 				this.Request.PushOutput();
 			}
 		}

@@ -942,14 +942,14 @@ internal class RssDataQuery
                                 // The record's source path, stored under "rss:title", locates its
                                 // node.
                                 SetCurrentPath((String)record.O("rss:title"));
-                                Source.ar(name + "#", GetCurrentText());
+                                Source.AddOutput(name + "#", GetCurrentText());
                             }
                             else
                             {
                                 if (record.ContainsKey(TrimLeadingMarker(attribute)))
                                 {
                                     String value = (String)record.O(TrimLeadingMarker(attribute));
-                                    Source.ar(name + "#", value);
+                                    Source.AddOutput(name + "#", value);
                                 }
                             }
                         }
@@ -976,7 +976,7 @@ internal class RssDataQuery
                     SetCurrentPath((String)matches.I(index));
                     if (ErrorContext.fY(attribute))
                     {
-                        Source.ar(name + "#", GetCurrentText());
+                        Source.AddOutput(name + "#", GetCurrentText());
                     }
                     else
                     {
@@ -986,7 +986,7 @@ internal class RssDataQuery
                             // namespace.
                             if (((this.GetNodeName(node).Equals(attribute) || this.GetNodeName(node).Equals(TrimLeadingMarker(attribute)))))
                             {
-                                Source.ar(name + "#", GetNodeContent(node));
+                                Source.AddOutput(name + "#", GetNodeContent(node));
                             }
                         }
                     }

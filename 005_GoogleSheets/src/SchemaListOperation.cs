@@ -36,13 +36,13 @@ namespace GoogleSheets {
 			try {
 				while(schemaEnumerator.MoveNext()) {
 					TableDescriptor schema=schemaEnumerator.Current;
-					P.ar("SchemaName",schema.SchemaName());
-					P.ar("TableName",schema.TableName());
-					P.ar("Description",schema.Description());
+					P.AddOutput("SchemaName",schema.SchemaName());
+					P.AddOutput("TableName",schema.TableName());
+					P.AddOutput("Description",schema.Description());
 					KeyEnumerator keys=schema.Properties().F();
 					while(keys.HS()) {
 						string key=(string)keys.HQ();
-						P.ar(key,(string)schema.Properties().O(key));
+						P.AddOutput(key,(string)schema.Properties().O(key));
 					}
 					P.PushOutput();
 				}

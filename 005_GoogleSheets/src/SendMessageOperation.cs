@@ -43,8 +43,8 @@ namespace GoogleSheets
             // the input is sent as markup.
             session.abn("<html><body>" + context.GetInput("message") + "</body></html>");
 
-            context.ar("sender", email);
-            context.ar("recipient", buddyId);
+            context.AddOutput("sender", email);
+            context.AddOutput("recipient", buddyId);
 
             // domain was already applied by ApplyConnectionSettings; this sets it again just
             // before login.
@@ -58,9 +58,9 @@ namespace GoogleSheets
             session.s(email, context.GetInput("password"));
             session.z(buddyId);
 
-            context.ar("recipient", buddyId);
-            context.ar("sender", email);
-            context.ar("success", "true");
+            context.AddOutput("recipient", buddyId);
+            context.AddOutput("sender", email);
+            context.AddOutput("success", "true");
             this.I("Google Talk message sent to " + buddyId, null);
             // Called last, after the outputs and log entry; an exception in an earlier step means
             // it is never reached.

@@ -263,13 +263,13 @@ namespace GoogleSheets
                             }
 
                             // Put them in the Content
-                            context.ar("gsx:" + labels[j], cell);
+                            context.AddOutput("gsx:" + labels[j], cell);
                         }
                         // remove the link ','
                         string contentText = StringHelper.q(content, 0, content.K() > 0 ? content.K() - 2 : 0);
 
-                        context.ar("columnids", columnIdText);
-                        context.ar("content", contentText);
+                        context.AddOutput("columnids", columnIdText);
+                        context.AddOutput("content", contentText);
                         Publish("Google worksheet query result " + (i + 1), null);
                     }
                 }

@@ -145,16 +145,16 @@ namespace GoogleSheets {
 			System.Xml.Linq.XElement root = SheetsHttp.Parse(body);
 			string title = SheetsHttp.Text(root, "properties", "title");
 			foreach (System.Xml.Linq.XElement sheet in SheetsHttp.Items(root, "sheets")) {
-				P.ar("SpreadsheetId", SheetsHttp.Text(root, "spreadsheetId"));
-				P.ar("SpreadsheetName", title);
-				P.ar("SheetId", SheetsHttp.Text(sheet, "properties", "sheetId"));
-				P.ar("SheetName", SheetsHttp.Text(sheet, "properties", "title"));
-				P.ar("SheetIndex", SheetsHttp.Text(sheet, "properties", "index"));
-				P.ar("SheetType", SheetsHttp.Text(sheet, "properties", "sheetType"));
-				P.ar("RowCount", SheetsHttp.Text(sheet, "properties", "gridProperties", "rowCount"));
-				P.ar("ColumnCount", SheetsHttp.Text(sheet, "properties", "gridProperties", "columnCount"));
-				P.ar("FrozenRowCount", SheetsHttp.Text(sheet, "properties", "gridProperties", "frozenRowCount"));
-				P.ar("FrozenColumnCount", SheetsHttp.Text(sheet, "properties", "gridProperties", "frozenColumnCount"));
+				P.AddOutput("SpreadsheetId", SheetsHttp.Text(root, "spreadsheetId"));
+				P.AddOutput("SpreadsheetName", title);
+				P.AddOutput("SheetId", SheetsHttp.Text(sheet, "properties", "sheetId"));
+				P.AddOutput("SheetName", SheetsHttp.Text(sheet, "properties", "title"));
+				P.AddOutput("SheetIndex", SheetsHttp.Text(sheet, "properties", "index"));
+				P.AddOutput("SheetType", SheetsHttp.Text(sheet, "properties", "sheetType"));
+				P.AddOutput("RowCount", SheetsHttp.Text(sheet, "properties", "gridProperties", "rowCount"));
+				P.AddOutput("ColumnCount", SheetsHttp.Text(sheet, "properties", "gridProperties", "columnCount"));
+				P.AddOutput("FrozenRowCount", SheetsHttp.Text(sheet, "properties", "gridProperties", "frozenRowCount"));
+				P.AddOutput("FrozenColumnCount", SheetsHttp.Text(sheet, "properties", "gridProperties", "frozenColumnCount"));
 				P.PushOutput();
 			}
 		}
@@ -169,7 +169,7 @@ namespace GoogleSheets {
 		public void Execute(IRequestContext context) {
 			ConnectionHandle connection = context.GetObject("connection") as ConnectionHandle;
 			if (connection != null) connection.ClearMetadataCache();
-			context.ar("Success", "true");
+			context.AddOutput("Success", "true");
 			context.PushOutput();
 		}
 	}
@@ -204,7 +204,7 @@ namespace GoogleSheets {
 			Method(script, "DELETE", context.GetInput("deleteop"));
 			script.Append("</mirorel:script>\n");
 			System.IO.File.WriteAllText(Environment.ExpandEnvironmentVariables(file), script.ToString());
-			context.ar("Result", "Success");
+			context.AddOutput("Result", "Success");
 			context.PushOutput();
 		}
 

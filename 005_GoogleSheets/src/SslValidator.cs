@@ -48,16 +48,16 @@ namespace GoogleSheets
 			  this.expirationDate = parser.a();
 			  this.subject = parser.o();
 		  }
-		  this.Config.ar("ssl:effectivedate", this.effectiveDate);
-		  this.Config.ar("ssl:expirationdate", this.expirationDate);
-		  this.Config.ar("ssl:issuer", this.issuer);
-		  this.Config.ar("ssl:subject", this.subject);
-		  this.Config.ar("ssl:serialnum", this.serialNumber);				
+		  this.Config.AddOutput("ssl:effectivedate", this.effectiveDate);
+		  this.Config.AddOutput("ssl:expirationdate", this.expirationDate);
+		  this.Config.AddOutput("ssl:issuer", this.issuer);
+		  this.Config.AddOutput("ssl:subject", this.subject);
+		  this.Config.AddOutput("ssl:serialnum", this.serialNumber);				
 	  }
 	  if(!ErrorContext.fY(this.Config.GetInput("")) && BoolParser.IsTrue(this.Config.GetInput("")) && null != this.StatusCodes){
 		  int i = 0;
 		  for(;i < this.StatusCodes.R();i++){
-			  this.Config.ar("ssl:status#", (string)this.StatusCodes.s(i));
+			  this.Config.AddOutput("ssl:status#", (string)this.StatusCodes.s(i));
 		  }
 	  }
     }
@@ -70,7 +70,7 @@ namespace GoogleSheets
       {
 		  int i = 0;
 		  for(;i < this.Errors.R();i++){
-			  this.Config.ar("error#", (string)this.Errors.s(i));
+			  this.Config.AddOutput("error#", (string)this.Errors.s(i));
 		  }
       }
     }
@@ -252,7 +252,7 @@ namespace GoogleSheets
     public void LogMessage(int level, string message) {
 	  try{
 			if(!ErrorContext.fY(this.Config.GetInput("showlog")) && BoolParser.IsTrue(this.Config.GetInput("showlog"))){
-				this.Config.ar("log#", message);
+				this.Config.AddOutput("log#", message);
 			}
 		}catch(Exception){}
 	}

@@ -39,9 +39,9 @@ namespace GoogleSheets
         /// </summary>
         public virtual void WriteTokens(IRequestContext x, IOAuthSettings y)
         {
-            x.ar("OAuthAccessToken", y.ad());
-            x.ar("OAuthRefreshToken", y.cc());
-            x.ar("ExpiresIn", "" + y.co());
+            x.AddOutput("OAuthAccessToken", y.ad());
+            x.AddOutput("OAuthRefreshToken", y.cc());
+            x.AddOutput("ExpiresIn", "" + y.co());
             x.PushOutput();
         }
     }

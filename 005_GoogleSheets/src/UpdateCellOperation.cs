@@ -99,7 +99,7 @@ namespace GoogleSheets
 
             if (response.StartsWith("<?xml"))
             {
-                context.ar("success", "true");
+                context.AddOutput("success", "true");
                 context.Log("Cell value at row " + row + ", column " + column + " changed to: " + value, null);
             }
             else

@@ -86,7 +86,7 @@ namespace GoogleSheets
       Reader.oT(response);
 
       // success
-      context.ar("success","true");
+      context.AddOutput("success","true");
 
       // process the stream
       ParseFeed(context,ContactsFeedClient.KindGroup,false);

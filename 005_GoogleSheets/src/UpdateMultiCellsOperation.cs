@@ -141,19 +141,19 @@ namespace GoogleSheets
                         entry++;
 
                         // Output the result
-                        context.ar("id", result.GetValue("/feed/entry[" + entry + "]/id", null));
-                        context.ar("updated", result.GetValue("/feed/entry[" + entry + "]/updated", null));
+                        context.AddOutput("id", result.GetValue("/feed/entry[" + entry + "]/id", null));
+                        context.AddOutput("updated", result.GetValue("/feed/entry[" + entry + "]/updated", null));
 
                         string title = result.GetValue("/feed/entry[" + entry + "]/title", null);
-                        context.ar("title", title);
-                        context.ar("content", result.GetValue("/feed/entry[" + entry + "]/content", null));
-                        context.ar("batchid", result.GetValue("/feed/entry[" + entry + "]/batch:id", null));
+                        context.AddOutput("title", title);
+                        context.AddOutput("content", result.GetValue("/feed/entry[" + entry + "]/content", null));
+                        context.AddOutput("batchid", result.GetValue("/feed/entry[" + entry + "]/batch:id", null));
                         string reason = result.GetValue("/feed/entry[" + entry + "]/batch:status", "reason");
-                        context.ar("batchreason", reason);
-                        context.ar("batchtype", result.GetValue("/feed/entry[" + entry + "]/batch:operation", "type"));
-                        context.ar("batchinterrupted", result.GetValue("/feed/entry[" + entry + "]/batch:interrupted", "reason"));
-                        context.ar("row", result.ResolveValue("/feed/entry[" + entry + "]/gs:cell", "row", null));
-                        context.ar("col", result.ResolveValue("/feed/entry[" + entry + "]/gs:cell", "col", null));
+                        context.AddOutput("batchreason", reason);
+                        context.AddOutput("batchtype", result.GetValue("/feed/entry[" + entry + "]/batch:operation", "type"));
+                        context.AddOutput("batchinterrupted", result.GetValue("/feed/entry[" + entry + "]/batch:interrupted", "reason"));
+                        context.AddOutput("row", result.ResolveValue("/feed/entry[" + entry + "]/gs:cell", "row", null));
+                        context.AddOutput("col", result.ResolveValue("/feed/entry[" + entry + "]/gs:cell", "col", null));
 
                         context.Log("Update " + result.GetValue("/feed/entry[" + entry + "]/batch:id", null), null);
 

@@ -240,10 +240,10 @@ namespace GoogleSheets
                 
                 // The edit link returned from the update is written back as rowlink, so the caller
                 // can pass it to the next update or delete.
-                context.ar("rowlink", query.GetValue("/entry/link[@rel='edit']", "href"));
+                context.AddOutput("rowlink", query.GetValue("/entry/link[@rel='edit']", "href"));
                 
                 // Set the success output.
-                context.ar("success", "true");
+                context.AddOutput("success", "true");
                 
                 context.Log("Row updated.", (Hashtable)null);
             }

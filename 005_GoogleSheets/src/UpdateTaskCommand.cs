@@ -89,7 +89,7 @@ namespace GoogleSheets
          title = "";
          for (int i = 0; i < count; i++) {
             String value = this.JsonReader.h(i);
-            context.ar(this.JsonReader.g(i), value);
+            context.AddOutput(this.JsonReader.g(i), value);
 
             if (this.JsonReader.g(i).Equals("title")) {
                title = value;

@@ -67,7 +67,7 @@ namespace GoogleSheets
          title = "";
          for (int i = 0; i < count; i++) {
             String value = this.JsonReader.h(i);
-            context.ar(this.JsonReader.g(i), value);
+            context.AddOutput(this.JsonReader.g(i), value);
 
             // The match is an exact, case-sensitive comparison on the field name "title".
             if (this.JsonReader.g(i).Equals("title")) {

@@ -93,26 +93,26 @@ namespace GoogleSheets
 					string titleNoFormatting = this.GetValue(resultPath,
 							"titleNoFormatting");
 					//Add a parameters to this result.
-					context.ar(
+					context.AddOutput(
 						"unescapedurl",
 						this.GetValue(resultPath, "unescapedUrl")
 					);
-					context.ar("url", resultUrl);
-					context.ar("visibleurl",
+					context.AddOutput("url", resultUrl);
+					context.AddOutput("visibleurl",
 						this.GetValue(resultPath, "visibleUrl"));
-					context.ar("cacheurl",
+					context.AddOutput("cacheurl",
 						this.GetValue(resultPath, "cacheUrl"));
-					context.ar("title",
+					context.AddOutput("title",
 						this.GetValue(resultPath, "title"));
-					context.ar("titlenoformatting", titleNoFormatting);
-					context.ar("content",
+					context.AddOutput("titlenoformatting", titleNoFormatting);
+					context.AddOutput("content",
 						this.GetValue(resultPath, "content"));
 					// Cursor values are read once per response and repeated on every row.
-					context.ar("estimatedresultcount", estimatedResultCount);
-					context.ar("currentpageindex", currentPageIndex);
-					context.ar("moreresultsurl", moreResultsUrl);
+					context.AddOutput("estimatedresultcount", estimatedResultCount);
+					context.AddOutput("currentpageindex", currentPageIndex);
+					context.AddOutput("moreresultsurl", moreResultsUrl);
 					// The result URL doubles as the feed item's guid.
-					context.ar("rss:guid", resultUrl);
+					context.AddOutput("rss:guid", resultUrl);
 					context.Log("SearchWeb result " + (1 + i),
 						titleNoFormatting);
 				}

@@ -11,7 +11,7 @@ namespace GoogleSheets.Tests {
 			public void Execute(IRequestContext context) {
 				int count = int.Parse(context.GetInput("count"));
 				for (int i = 1; i <= count; i++) {
-					context.ar("n", i.ToString());
+					context.AddOutput("n", i.ToString());
 					context.PushOutput();
 				}
 				if (context.GetInput("fail") != null) throw new ApiException("500", "broken");

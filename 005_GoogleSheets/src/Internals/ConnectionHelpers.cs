@@ -22,15 +22,15 @@ namespace GoogleSheets {
 
 		public static void WriteColumnInfo(IRequestContext context, EvdeFen.Sql.ColumnInfo column) {
 			context.GetOutputItem().HJ(null);
-			context.ar("ColumnName", column.GetColumnName());
-			context.ar("TableName", column.GetTableName());
-			context.ar("Ordinal", column.GetOrdinal().ToString(CultureInfo.InvariantCulture));
-			context.ar("DataType", column.GetDataType().ToString(CultureInfo.InvariantCulture));
-			context.ar("DataTypeName", column.GetDataTypeName());
-			if (column.GetColumnSize() > -1) context.ar("Length", column.GetColumnSize().ToString(CultureInfo.InvariantCulture));
-			context.ar("IsKey", column.GetIsKey() ? "true" : "false");
-			context.ar("IsReadOnly", column.GetIsReadonly() ? "true" : "false");
-			context.ar("Description", column.GetDescription());
+			context.AddOutput("ColumnName", column.GetColumnName());
+			context.AddOutput("TableName", column.GetTableName());
+			context.AddOutput("Ordinal", column.GetOrdinal().ToString(CultureInfo.InvariantCulture));
+			context.AddOutput("DataType", column.GetDataType().ToString(CultureInfo.InvariantCulture));
+			context.AddOutput("DataTypeName", column.GetDataTypeName());
+			if (column.GetColumnSize() > -1) context.AddOutput("Length", column.GetColumnSize().ToString(CultureInfo.InvariantCulture));
+			context.AddOutput("IsKey", column.GetIsKey() ? "true" : "false");
+			context.AddOutput("IsReadOnly", column.GetIsReadonly() ? "true" : "false");
+			context.AddOutput("Description", column.GetDescription());
 			context.PushOutput();
 		}
 	}

@@ -169,8 +169,8 @@ namespace GoogleSheets {
 	/// <summary>The readable names the feed operations call the request context by.</summary>
 	internal static class RequestContextNames {
 		public static string GetInput(this IRequestContext context, string name) { return context.GetInput(name); }
-		public static void SetOutput(this IRequestContext context, string name, string value) { context.ar(name, value); }
-		public static void AddValue(this IRequestContext context, string name, string value) { context.ar(name, value); }
+		public static void SetOutput(this IRequestContext context, string name, string value) { context.AddOutput(name, value); }
+		public static void AddValue(this IRequestContext context, string name, string value) { context.AddOutput(name, value); }
 		public static void Push(this IRequestContext context, string title, object details) { context.Log(title, details); }
 		public static void PushResult(this IRequestContext context, string title, object details) { context.Log(title, details); }
 		public static void Flush(this IRequestContext context) { context.PushOutput(); }

@@ -13,7 +13,7 @@ namespace GoogleSheets {
 		string GetInput(string name);
 		string GetInput(string name, int index);
 		int GetInputCount(string name);
-		void ar(string name, string value);
+		void AddOutput(string name, string value);
 		void PushOutput();
 		Item GetInputItem();
 		Item GetOutputItem();
