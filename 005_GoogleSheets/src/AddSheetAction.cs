@@ -101,10 +101,10 @@ namespace GoogleSheets {
          sb.bH("}}}]}");
 
          string sEndpoint = ErrorContext.KM("https://sheets.googleapis.com/v4/spreadsheets/{0}:batchUpdate", sSpreadsheetId);
-         ojDcxt.YT("url", sEndpoint);
-         ojDcxt.YT("requesttype", "POST");
-         ojDcxt.YT("postdata", sb.ToString());
-         ojDcxt.YT("repeatelementxpath", "/json");
+         ojDcxt.AddEntry("url", sEndpoint);
+         ojDcxt.AddEntry("requesttype", "POST");
+         ojDcxt.AddEntry("postdata", sb.ToString());
+         ojDcxt.AddEntry("repeatelementxpath", "/json");
 
          // The response is handled asynchronously through this object's OnResponse.
          olEContext.RunWithListener(new ResultStep(), ojDcxt, this);

@@ -38,12 +38,12 @@ namespace GoogleSheets
 			for (int nIndex = 0; nIndex < aggregateColumns.m(); nIndex++)
 			{
 				string[] parent = aggregateColumns.K(nIndex);
-				if (!ErrorContext.fY(a.Hr(parent[1])))
+				if (!ErrorContext.fY(a.GetEntry(parent[1])))
 				{
 					// Each value is parsed on its own and the first parsed item supplies the
 					// field.
-					aggregate.A(a.Hr(parent[1]), "/json");
-					a.YT(parent[0], aggregate.s().ItemAt(0).Hr(parent[2]));
+					aggregate.A(a.GetEntry(parent[1]), "/json");
+					a.AddEntry(parent[0], aggregate.s().ItemAt(0).GetEntry(parent[2]));
 				}
 			}
 		}

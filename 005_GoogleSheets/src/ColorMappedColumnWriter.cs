@@ -19,7 +19,7 @@ namespace GoogleSheets
             string[] values = ErrorContext.aw(row.HM("values.*.formattedValue"));
             for (int x = 0; x < values.Length; x++) {
                 path = values[x];
-                cells.Add(ErrorContext.YI(row.Hr(path), emptyValue));
+                cells.Add(ErrorContext.YI(row.GetEntry(path), emptyValue));
                 formattedValue = colorColumns.m(SheetsFormatter.ToColumnLetters(counter).ToLower());
                 if (formattedValue != null)
                 {
@@ -38,9 +38,9 @@ namespace GoogleSheets
         /// </summary>
         private string GetBackgroundColor(Item row, Int32 counter) {
             string fieldDesc = "values." + counter + ".effectiveformat.backgroundcolor.";
-            double red = (255 * ErrorContext.YU(row.Hr(fieldDesc + "red"), 0.0));
-            double green = (255 * ErrorContext.YU(row.Hr(fieldDesc + "green"), 0.0));
-            double blue = (255 * ErrorContext.YU(row.Hr(fieldDesc + "blue"), 0.0));
+            double red = (255 * ErrorContext.YU(row.GetEntry(fieldDesc + "red"), 0.0));
+            double green = (255 * ErrorContext.YU(row.GetEntry(fieldDesc + "green"), 0.0));
+            double blue = (255 * ErrorContext.YU(row.GetEntry(fieldDesc + "blue"), 0.0));
             string hex = "R:" + (int)red + ", G:" + (int)green + ", B:" + (int)blue;
 
             return hex;

@@ -52,10 +52,10 @@ namespace GoogleSheets {
 					try {
 						while(rowEnumerator.MoveNext()) {
 							Item row=rowEnumerator.Current;
-							string type=row.Hr("info:type");
+							string type=row.GetEntry("info:type");
 							// Only columns of type data or input are kept.
 							if(type!=null&&(StringHelper.EqualsIgnoreCase(type,"data")||StringHelper.EqualsIgnoreCase(type,"input"))) {
-								ColumnDescriptor column=new ColumnDescriptor(row.Hr("info:name"));
+								ColumnDescriptor column=new ColumnDescriptor(row.GetEntry("info:name"));
 								ReadColumnInfo(row,column);
 								columns.Add(column);
 							}
@@ -74,23 +74,23 @@ namespace GoogleSheets {
 		/// these pairings in line with WriteColumnAttributes.
 		/// </summary>
 		public virtual ColumnDescriptor ReadColumnInfo(Item row,ColumnDescriptor column) {
-			column.IsKey=ErrorContext.Ys(row.Hr("info:iskey"),false);
-			column.DataType=ErrorContext.YI(row.Hr("info:datatype"),"string");
-			column.Format=ErrorContext.YI(row.Hr("info:description"),"");
-			column.IsHidden=ErrorContext.Ys(row.Hr("info:filterable"),false);
-			column.Label=ErrorContext.YI(row.Hr("other:internalname"),"");
-			column.DefaultValue=ErrorContext.YI(row.Hr("other:filtername"),"");
-			column.Description=ErrorContext.YI(row.Hr("other:aggregate"),"");
-			column.Ordinal=ErrorContext.YD(row.Hr("info:columnsize"),-1);
-			column.IsReadOnly=ErrorContext.Ys(row.Hr("info:isreadonly"),false);
-			column.IsSearchable=ErrorContext.Ys(row.Hr("info:required"),false);
-			column.Value=ErrorContext.YI(row.Hr("info:references"),"");
-			column.Alias=ErrorContext.YI(row.Hr("info:values"),"");
-			column.IsRequired=ErrorContext.YP(row.Hr("info:type"),"input");
+			column.IsKey=ErrorContext.Ys(row.GetEntry("info:iskey"),false);
+			column.DataType=ErrorContext.YI(row.GetEntry("info:datatype"),"string");
+			column.Format=ErrorContext.YI(row.GetEntry("info:description"),"");
+			column.IsHidden=ErrorContext.Ys(row.GetEntry("info:filterable"),false);
+			column.Label=ErrorContext.YI(row.GetEntry("other:internalname"),"");
+			column.DefaultValue=ErrorContext.YI(row.GetEntry("other:filtername"),"");
+			column.Description=ErrorContext.YI(row.GetEntry("other:aggregate"),"");
+			column.Ordinal=ErrorContext.YD(row.GetEntry("info:columnsize"),-1);
+			column.IsReadOnly=ErrorContext.Ys(row.GetEntry("info:isreadonly"),false);
+			column.IsSearchable=ErrorContext.Ys(row.GetEntry("info:required"),false);
+			column.Value=ErrorContext.YI(row.GetEntry("info:references"),"");
+			column.Alias=ErrorContext.YI(row.GetEntry("info:values"),"");
+			column.IsRequired=ErrorContext.YP(row.GetEntry("info:type"),"input");
 			string[] extraKeys=row.HM("other:*");
 			for(int index=0;index<extraKeys.Length;index+=1) {
 				string key=extraKeys[index];
-				column.SetExtra(key,row.Hr(key));
+				column.SetExtra(key,row.GetEntry(key));
 			}
 			return column;
 		}

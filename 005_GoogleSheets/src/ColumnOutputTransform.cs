@@ -27,7 +27,7 @@ namespace GoogleSheets
         {
             foreach (string text in this.dateColumns)
             {
-                string value = a.Hr(text);
+                string value = a.GetEntry(text);
                 bool flag = !ErrorContext.fY(value);
                 if (flag)
                 {
@@ -37,7 +37,7 @@ namespace GoogleSheets
                     value = formatter.ToString();
                 }
                 // Written back even when empty, so each date column is always present in the row.
-                a.YT(text, value);
+                a.AddEntry(text, value);
             }
         }
 

@@ -5,47 +5,47 @@ namespace GoogleSheets {
 		protected internal override void PrepareRequest(Item request) {
 			// Option values such as AuthMode, ApprovalPrompt, ResponseType and AccessType are
 			// upper-cased before they are copied into the lower-case request keys.
-			bool missing = ErrorContext.fY(request.Hr("AuthMode"));
+			bool missing = ErrorContext.fY(request.GetEntry("AuthMode"));
 			if (!missing) {
-				request.YT("authmode", request.Hr("AuthMode").ToUpper());
+				request.AddEntry("authmode", request.GetEntry("AuthMode").ToUpper());
 			}
-			missing = ErrorContext.fY(request.Hr("Scope"));
+			missing = ErrorContext.fY(request.GetEntry("Scope"));
 			if (!missing) {
-				request.YT("scope", request.Hr("Scope"));
+				request.AddEntry("scope", request.GetEntry("Scope"));
 			}
-			missing = ErrorContext.fY(request.Hr("CallbackURL"));
+			missing = ErrorContext.fY(request.GetEntry("CallbackURL"));
 			if (!missing) {
-				request.YT("redirect_uri", request.Hr("CallbackURL"));
+				request.AddEntry("redirect_uri", request.GetEntry("CallbackURL"));
 			}
-			missing = ErrorContext.fY(request.Hr("ApprovalPrompt"));
+			missing = ErrorContext.fY(request.GetEntry("ApprovalPrompt"));
 			if (!missing) {
-				request.YT("approval_prompt", request.Hr("ApprovalPrompt").ToUpper());
+				request.AddEntry("approval_prompt", request.GetEntry("ApprovalPrompt").ToUpper());
 			}
-			missing = ErrorContext.fY(request.Hr("ResponseType"));
+			missing = ErrorContext.fY(request.GetEntry("ResponseType"));
 			if (!missing) {
-				request.YT("response_type", request.Hr("ResponseType").ToUpper());
+				request.AddEntry("response_type", request.GetEntry("ResponseType").ToUpper());
 			}
-			missing = ErrorContext.fY(request.Hr("AccessType"));
+			missing = ErrorContext.fY(request.GetEntry("AccessType"));
 			if (!missing) {
-				request.YT("access_type", request.Hr("AccessType").ToUpper());
+				request.AddEntry("access_type", request.GetEntry("AccessType").ToUpper());
 			}
 			// APP mode always forces OFFLINE access, overriding any AccessType set above, so the
 			// request asks for a refresh token.
-			missing = ErrorContext.fY(request.Hr("authmode"));
+			missing = ErrorContext.fY(request.GetEntry("authmode"));
 			if (!missing) {
-				string authMode = request.Hr("authmode");
+				string authMode = request.GetEntry("authmode");
 				missing = !StringHelper.EqualsIgnoreCase(authMode, "APP");
 				if (!missing) {
-					request.YT("access_type", "OFFLINE");
+					request.AddEntry("access_type", "OFFLINE");
 				}
 			}
-			missing = ErrorContext.fY(request.Hr("OAuthRefreshToken"));
+			missing = ErrorContext.fY(request.GetEntry("OAuthRefreshToken"));
 			if (!missing) {
-				request.YT("refreshToken", request.Hr("OAuthRefreshToken"));
+				request.AddEntry("refreshToken", request.GetEntry("OAuthRefreshToken"));
 			}
-			missing = ErrorContext.fY(request.Hr("Verifier"));
+			missing = ErrorContext.fY(request.GetEntry("Verifier"));
 			if (!missing) {
-				request.YT("code", request.Hr("Verifier"));
+				request.AddEntry("code", request.GetEntry("Verifier"));
 			}
 		}
 
@@ -54,24 +54,24 @@ namespace GoogleSheets {
 		/// copies are removed.
 		/// </summary>
 		protected internal override void PrepareRecord(Item record) {
-			bool missing = ErrorContext.fY(record.Hr("authtoken"));
+			bool missing = ErrorContext.fY(record.GetEntry("authtoken"));
 			if (!missing) {
-				record.YT("OAuthAccessToken", record.Hr("authtoken"));
+				record.AddEntry("OAuthAccessToken", record.GetEntry("authtoken"));
 				record.HJ("ggl:authtoken");
 			}
-			missing = ErrorContext.fY(record.Hr("refresh_token"));
+			missing = ErrorContext.fY(record.GetEntry("refresh_token"));
 			if (!missing) {
-				record.YT("OAuthRefreshToken", record.Hr("refresh_token"));
+				record.AddEntry("OAuthRefreshToken", record.GetEntry("refresh_token"));
 				record.HJ("ggl:refresh_token");
 			}
-			missing = ErrorContext.fY(record.Hr("expires_in"));
+			missing = ErrorContext.fY(record.GetEntry("expires_in"));
 			if (!missing) {
-				record.YT("ExpiresIn", record.Hr("expires_in"));
+				record.AddEntry("ExpiresIn", record.GetEntry("expires_in"));
 				record.HJ("ggl:expires_in");
 			}
-			missing = ErrorContext.fY(record.Hr("url"));
+			missing = ErrorContext.fY(record.GetEntry("url"));
 			if (!missing) {
-				record.YT("URL", record.Hr("url"));
+				record.AddEntry("URL", record.GetEntry("url"));
 				record.HJ("ggl:url");
 			}
 		}
@@ -145,7 +145,7 @@ namespace GoogleSheets {
             // The sheet name is single-quoted before the A1 range, giving for example 'My
             // Sheet'!A1:C10.
             this.dbh += "'" + ErrorContext.fV(this.GetSheetName()) + "'" + "!" + this.Range.ToA1Notation() + (this.colorColumns.B() > 0 ? "&prettyPrint=false&fields=" + fields : "?" + queryString);
-            dbf.YT("range", Range.ToA1Notation());
+            dbf.AddEntry("range", Range.ToA1Notation());
         }
 
 		private void CollectColorColumns() {
@@ -203,9 +203,9 @@ namespace GoogleSheets {
 		public override void Send() {
             // An empty APIKey goes through this branch: with a spreadsheet or folder set, the
             // listing itself is the test; otherwise one spreadsheet file is listed through Drive.
-            if (ErrorContext.fY(dbf.Hr("APIKey")))
+            if (ErrorContext.fY(dbf.GetEntry("APIKey")))
             {
-                if (!ErrorContext.fY(dbf.Hr("spreadsheet")) || !ErrorContext.fY(u.GetConnectionProperty("folder")))
+                if (!ErrorContext.fY(dbf.GetEntry("spreadsheet")) || !ErrorContext.fY(u.GetConnectionProperty("folder")))
                 {
                     try
                     {
@@ -218,10 +218,10 @@ namespace GoogleSheets {
                 }
                 else
                 {
-                    dbf.YT("limit", "1");
-                    dbf.YT("query", "mimeType='application/vnd.google-apps.spreadsheet'");
+                    dbf.AddEntry("limit", "1");
+                    dbf.AddEntry("query", "mimeType='application/vnd.google-apps.spreadsheet'");
                 }
-                dbf.YT("authtoken", dbf.Hr("token"));
+                dbf.AddEntry("authtoken", dbf.GetEntry("token"));
                 P.RunForRows(new ListResourcesOperation(), this.dbf);
             }
             else
@@ -236,13 +236,13 @@ namespace GoogleSheets {
             {
                 // Only the first spreadsheet value is used; a missing value fails with the APIKey
                 // message.
-                spreadsheetId = ErrorContext.KY(dbf.Hr("spreadsheet"), ",")[0];
+                spreadsheetId = ErrorContext.KY(dbf.GetEntry("spreadsheet"), ",")[0];
             }
             catch (Exception)
             {
                 throw new ApiException("500", "You must specify at least one Spreadsheet Id while using the APIKey authentication.");
             }
-            dbh = ErrorContext.KM(dbh, spreadsheetId, dbf.Hr("APIKey"));
+            dbh = ErrorContext.KM(dbh, spreadsheetId, dbf.GetEntry("APIKey"));
         }
 	}
 	internal class UpdateOperation : PatchOperation, IApiMethod, IDescribed {
@@ -257,12 +257,12 @@ namespace GoogleSheets {
 		/// gives the row.
 		/// </summary>
 		public override void HandleRows(Item[] rows) {
-			string orientation = dbf.Hr("Orientation");
+			string orientation = dbf.GetEntry("Orientation");
 			BatchBuilder batch = new BatchBuilder();
 			batch.h("/json/includeValuesInResponse", "true", CategoryCatalog<CategoryKind>.y);
-			batch.h("/json/valueInputOption", dbf.Hr("ValueInputOption"), (CategoryCatalog<CategoryKind>.G));
-			batch.h("/json/responseValueRenderOption", dbf.Hr("ValueRenderOption"), CategoryCatalog<CategoryKind>.G);
-			batch.h("/json/responseDateTimeRenderOption", dbf.Hr("DateTimeRenderOption"), CategoryCatalog<CategoryKind>.G);
+			batch.h("/json/valueInputOption", dbf.GetEntry("ValueInputOption"), (CategoryCatalog<CategoryKind>.G));
+			batch.h("/json/responseValueRenderOption", dbf.GetEntry("ValueRenderOption"), CategoryCatalog<CategoryKind>.G);
+			batch.h("/json/responseDateTimeRenderOption", dbf.GetEntry("DateTimeRenderOption"), CategoryCatalog<CategoryKind>.G);
 			dbh = "https://sheets.googleapis.com/v4/spreadsheets/" + GetSpreadsheetId() + "/values:batchUpdate";
 			int index = 0;
 			foreach (Item row in rows) {
@@ -272,14 +272,14 @@ namespace GoogleSheets {
 				string[] columns = ErrorContext.aw(row.HP());
 				foreach (string column in columns) {
 					if (!ErrorContext.YP(column, "Id")) {
-						string cell = (ErrorContext.YP(orientation, "ROWS") ? (A1Range.ToColumnLetters(this.GetColumnOrdinal(column) - 1) + row.Hr("id")) :
-							(A1Range.ToColumnLetters(ErrorContext.YD(row.Hr("id"), 0) - 1) + this.GetColumnOrdinal(column)));
+						string cell = (ErrorContext.YP(orientation, "ROWS") ? (A1Range.ToColumnLetters(this.GetColumnOrdinal(column) - 1) + row.GetEntry("id")) :
+							(A1Range.ToColumnLetters(ErrorContext.YD(row.GetEntry("id"), 0) - 1) + this.GetColumnOrdinal(column)));
 						string reference = "'" + this.GetSheetName() + "'!" + cell;
-						if (ErrorContext.YP(dbf.Hr("orientation"), "COLUMNS")) {
-							reference = "'" + this.GetSheetName() + "'!" + A1Range.ToColumnLetters(ErrorContext.PM(row.Hr("id")) - 1) + this.GetColumnOrdinal(column);
+						if (ErrorContext.YP(dbf.GetEntry("orientation"), "COLUMNS")) {
+							reference = "'" + this.GetSheetName() + "'!" + A1Range.ToColumnLetters(ErrorContext.PM(row.GetEntry("id")) - 1) + this.GetColumnOrdinal(column);
 						}
 						this.ExpandRangeIfNeeded(row, column);
-						string value = row.Hr(column);
+						string value = row.GetEntry(column);
 						string formatted = value == null ? null : ConnectionHelpers.FormatDate(dbf, value);
 						// Null values are skipped and do not take a data index, so the indices
 						// stay contiguous.
@@ -292,10 +292,10 @@ namespace GoogleSheets {
 					}
 				}
 			}
-			dbf.YT("postdata", batch.ToString());
+			dbf.AddEntry("postdata", batch.ToString());
 			J = "POST";
 			N = "/json/";
-			dbf.YT("header", "false");
+			dbf.AddEntry("header", "false");
 		}
 
 		public override void PatchRow(Item row) {

@@ -35,10 +35,10 @@ namespace GoogleSheets {
 
 
             string sEndpoint = ErrorContext.KM("https://sheets.googleapis.com/v4/spreadsheets/{0}/sheets/{1}:copyTo", sSpreadSheetId, sSheetId);
-            ojDcxt.YT("url", sEndpoint);
-            ojDcxt.YT("requesttype", "post");
-            ojDcxt.YT("postdata", sb.ToString());
-            ojDcxt.YT("isstoredprocedure", "true");
+            ojDcxt.AddEntry("url", sEndpoint);
+            ojDcxt.AddEntry("requesttype", "post");
+            ojDcxt.AddEntry("postdata", sb.ToString());
+            ojDcxt.AddEntry("isstoredprocedure", "true");
 
 
             // Invoke the API 
@@ -49,21 +49,21 @@ namespace GoogleSheets {
 
             // Set the values to return
             tempXojC.He(true);
-            string newSheetId = nodes[0].Hr("sheetid");
+            string newSheetId = nodes[0].GetEntry("sheetid");
             // An empty new id is reported as Success=false rather than raised as an error.
             if (!ErrorContext.fY(newSheetId)) {
-                tempXojC.YT("SheetId", newSheetId);
+                tempXojC.AddEntry("SheetId", newSheetId);
 
                 // Check if a title was specified
                 if (!ErrorContext.fY(olEContext.GetInput("sheetname"))) {
                     // RenameSheetAction reads DestinationSpreadsheetId and sheetid from this same
                     // context, so the rename targets the copy in the destination spreadsheet.
-                    ojDcxt.YT("SheetId", newSheetId);
+                    ojDcxt.AddEntry("SheetId", newSheetId);
                     olEContext.RunForRows(new RenameSheetAction(), ojDcxt);
                 }
-                    tempXojC.YT("Success", "true");
+                    tempXojC.AddEntry("Success", "true");
             } else
-                tempXojC.YT("Success", "false");
+                tempXojC.AddEntry("Success", "false");
 
             // The result row is built in a fresh writer and then copied into the caller's output.
             ConnectionHelpers.CopyParameters(tempXojC, OlEobj_caller.GetOutputItem());

@@ -28,11 +28,11 @@ namespace GoogleSheets
 		{
 			foreach (string key in this.cols)
 			{
-				string value = a.Hr(key);
+				string value = a.GetEntry(key);
 				// Empty or missing values are left as they are.
 				if (!ErrorContext.fY(value))
 				{
-					a.YT(key, ConnectionHelpers.StripCurrencySymbols(a.Hr(key)));
+					a.AddEntry(key, ConnectionHelpers.StripCurrencySymbols(a.GetEntry(key)));
 				}
 			}
 		}

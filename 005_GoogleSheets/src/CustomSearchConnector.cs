@@ -85,13 +85,13 @@ namespace GoogleSheets
 			requestUrl = context.GetInput("url");
 			// Both the search id and the API key must be present in the connection string before
 			// any request is sent.
-			bool flag = !ErrorContext.fY(context.GetInputItem().Hr("CustomSearchId")) && !ErrorContext.fY(context.GetInputItem().Hr("ApiKey"));
+			bool flag = !ErrorContext.fY(context.GetInputItem().GetEntry("CustomSearchId")) && !ErrorContext.fY(context.GetInputItem().GetEntry("ApiKey"));
 			if (!flag)
 			{
 				throw new ApiException("403", "You have not entered all the required fields in the connection string, please refer to documentation to see which fields are required.");
 			}
-			requestUrl = SetQueryParam(requestUrl, "cx", context.GetInputItem().Hr("CustomSearchId"));
-			requestUrl = SetQueryParam(requestUrl, "key", context.GetInputItem().Hr("ApiKey"));
+			requestUrl = SetQueryParam(requestUrl, "cx", context.GetInputItem().GetEntry("CustomSearchId"));
+			requestUrl = SetQueryParam(requestUrl, "key", context.GetInputItem().GetEntry("ApiKey"));
 			try
 			{
 				settings = new HttpClientSettings(context.GetInputItem());

@@ -40,10 +40,10 @@ namespace GoogleSheets {
 
 
             string sEndpoint = ErrorContext.KM("https://sheets.googleapis.com/v4/spreadsheets/{0}:batchUpdate", sSpreadsheetid);
-            ojDcxt.YT("url", sEndpoint);
-            ojDcxt.YT("requesttype", "POST");
-            ojDcxt.YT("postdata", sb.ToString());
-            ojDcxt.YT("isstoredprocedure", "true");
+            ojDcxt.AddEntry("url", sEndpoint);
+            ojDcxt.AddEntry("requesttype", "POST");
+            ojDcxt.AddEntry("postdata", sb.ToString());
+            ojDcxt.AddEntry("isstoredprocedure", "true");
 
             olEcontext.RunWithListener(new ResultStep(), ojDcxt, this);
 

@@ -151,7 +151,7 @@ namespace GoogleSheets
       }
       if (0 < settings.HG("errorretrypath") && settings.HG("errorretrypath") == settings.HG("errorretryvalue")) {
 		  string match = "EQUALS";
-		  if (!ErrorContext.fY(settings.Hr("retrymatch")) && ErrorContext.YP(settings.Hr("retrymatch"), "CONTAINS")) {
+		  if (!ErrorContext.fY(settings.GetEntry("retrymatch")) && ErrorContext.YP(settings.GetEntry("retrymatch"), "CONTAINS")) {
 			  match = "CONTAINS";
 		  }
 		  this.RetryRules = new GrowableList<NotFoundError>();
@@ -161,10 +161,10 @@ namespace GoogleSheets
 			rule.u(settings.Yk("errorretrypath", i));
 			rule.y(settings.Yk("errorretryvalue", i));
 			if (settings.HG("errormaxreqretries") > i) {
-				rule.s(ErrorContext.YD(settings.Hr("errormaxreqretries"), -1));
+				rule.s(ErrorContext.YD(settings.GetEntry("errormaxreqretries"), -1));
 			}
 			if (settings.HG("errorretrywaittime") > i) {
-				rule.F(ErrorContext.YD(settings.Hr("errorretrywaittime"), -1));
+				rule.F(ErrorContext.YD(settings.GetEntry("errorretrywaittime"), -1));
 			}
 			rule.B(match);
 			this.RetryPaths.Add(rule.h());

@@ -96,9 +96,9 @@ namespace GoogleSheets {
             json.h("/JSON/requests[0]/repeatCell/fields", fields, CategoryCatalog<CategoryKind>.G);
 
             string tempEl = ErrorContext.KM("https://sheets.googleapis.com/v4/spreadsheets/{0}:batchUpdate", sSpreadsheetid);
-            ojDCxt.YT("url", tempEl);
-            ojDCxt.YT("requesttype", "POST");
-            ojDCxt.YT("postdata", json.ToString());
+            ojDCxt.AddEntry("url", tempEl);
+            ojDCxt.AddEntry("requesttype", "POST");
+            ojDCxt.AddEntry("postdata", json.ToString());
 
             olEContext.RunWithListener(new ResultStep(), ojDCxt, this);
          }

@@ -11,7 +11,7 @@ namespace GoogleSheets {
 		private int iteratorPageSize;
 		public override void Send() {
 			// Default page size here is 1000, unlike 500 in the paged base.
-			iteratorPageSize=ErrorContext.YD(dbf.Hr("PageSize"),1000);
+			iteratorPageSize=ErrorContext.YD(dbf.GetEntry("PageSize"),1000);
 			StateStore store=(StateStore)(object)P.GetObject("StateStore");
 			iterator=(IteratorState)(object)store.ar("ITERATOR");
 			// Returns early when an iterator exists and a rows@next value is also set.

@@ -281,7 +281,7 @@ namespace GoogleSheets
                 e.HZ(base.o.u());
                 // In mode 2 with a row key prefix, a row is sent only if it has a non-empty value
                 // at the row id column; any other mode or an empty prefix always sends.
-                if(ArrayMode != 2 || ErrorContext.fY(rowKeyPrefix) || (rowIdIndex >= 0 && !ErrorContext.fY(e.Hr(rowIdIndex))))
+                if(ArrayMode != 2 || ErrorContext.fY(rowKeyPrefix) || (rowIdIndex >= 0 && !ErrorContext.fY(e.GetEntry(rowIdIndex))))
                 {
                     if (base.t == null)
                     {

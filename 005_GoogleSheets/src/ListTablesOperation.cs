@@ -44,10 +44,10 @@ namespace GoogleSheets {
 			bool useSimpleNames = ErrorContext.Ys(u.GetConnectionProperty("UseSimpleNames"), false);
 			KeyIndexMap<string, TableDefinition> definedTables = ParseDefinedTables();
 			dbf.HJ("NextPageToken");
-			dbf.YT("requesttype", "GET");
+			dbf.AddEntry("requesttype", "GET");
 			// With ShowTrashedFiles on, the query starts with the mimeType clause alone; otherwise
 			// the trashed filter is prefixed to it.
-			string query = ErrorContext.Ys(dbf.Hr("ShowTrashedFiles"), false) ? "" : "trashed=false and ";
+			string query = ErrorContext.Ys(dbf.GetEntry("ShowTrashedFiles"), false) ? "" : "trashed=false and ";
 			// When folder names are given, the first listing looks for folders, not spreadsheets;
 			// ListSpreadsheets later swaps the mimeType back once folder ids are resolved.
 			if (folderNames.GetCount() > 0)
@@ -58,10 +58,10 @@ namespace GoogleSheets {
 			{
 				query += "mimeType='application/vnd.google-apps.spreadsheet'";
 			}
-			dbf.YT("query", query);
+			dbf.AddEntry("query", query);
 			// With an APIKey, only explicit ids work, because the listing and name lookups go
 			// through Drive searches that this mode cannot use.
-			if (!ErrorContext.fY(dbf.Hr("APIKey")))
+			if (!ErrorContext.fY(dbf.GetEntry("APIKey")))
 			{
 				if (ErrorContext.fY(spreadsheetSetting))
 				{
@@ -83,24 +83,24 @@ namespace GoogleSheets {
 					string spreadsheetId;
 					if (source is Item)
 					{
-						spreadsheetId = ((Item)source).Hr("id");
+						spreadsheetId = ((Item)source).GetEntry("id");
 					}
 					else spreadsheetId = ErrorContext.PJ(source);
 					// The key is appended to the URL only when an APIKey is set; otherwise the
 					// request relies on the OAuth token carried by dbf.
-					string url = (ErrorContext.fY(dbf.Hr("APIKey"))) ? "https://sheets.googleapis.com/v4/spreadsheets/" + spreadsheetId + "?includeGridData=false" :
-						"https://sheets.googleapis.com/v4/spreadsheets/" + spreadsheetId + "?includeGridData=false&key=" + dbf.Hr("APIKey");
+					string url = (ErrorContext.fY(dbf.GetEntry("APIKey"))) ? "https://sheets.googleapis.com/v4/spreadsheets/" + spreadsheetId + "?includeGridData=false" :
+						"https://sheets.googleapis.com/v4/spreadsheets/" + spreadsheetId + "?includeGridData=false&key=" + dbf.GetEntry("APIKey");
 					// Each sheet's properties become one row, and the spreadsheet-level locale, id
 					// and title are copied onto every row under the double-underscore names read
 					// below.
-					dbf.YT("repeatElementXpath", "/json/sheets/properties");
-					dbf.YT("elementpath#", "json/properties/locale");
-					dbf.YT("elementname#", "__culture");
-					dbf.YT("elementpath#", "json/spreadsheetId");
-					dbf.YT("elementname#", "__spreadsheetid");
-					dbf.YT("elementpath#", "json/properties/title");
-					dbf.YT("elementname#", "__title");
-					dbf.YT("url", url);
+					dbf.AddEntry("repeatElementXpath", "/json/sheets/properties");
+					dbf.AddEntry("elementpath#", "json/properties/locale");
+					dbf.AddEntry("elementname#", "__culture");
+					dbf.AddEntry("elementpath#", "json/spreadsheetId");
+					dbf.AddEntry("elementname#", "__spreadsheetid");
+					dbf.AddEntry("elementpath#", "json/properties/title");
+					dbf.AddEntry("elementname#", "__title");
+					dbf.AddEntry("url", url);
 					try
 					{
 						sheetRows = P.RunForRows(new ResultStep(), dbf);
@@ -128,13 +128,13 @@ namespace GoogleSheets {
 					    foreach (Item row in sheetRows)
 					    {
 					        SheetInfo sheet = new SheetInfo();
-					        sheet.SpreadsheetId = row.Hr("__spreadsheetid");
-					        sheet.SheetId = row.Hr("sheetId");
-					        sheet.SpreadsheetTitle = row.Hr("__title");
-					        sheet.Culture = row.Hr("__culture");
-					        sheet.SheetTitle = row.Hr("title");
-					        sheet.ColumnCount = row.Hr("gridProperties.columncount");
-					        sheet.RowCount = row.Hr("gridProperties.rowcount");
+					        sheet.SpreadsheetId = row.GetEntry("__spreadsheetid");
+					        sheet.SheetId = row.GetEntry("sheetId");
+					        sheet.SpreadsheetTitle = row.GetEntry("__title");
+					        sheet.Culture = row.GetEntry("__culture");
+					        sheet.SheetTitle = row.GetEntry("title");
+					        sheet.ColumnCount = row.GetEntry("gridProperties.columncount");
+					        sheet.RowCount = row.GetEntry("gridProperties.rowcount");
 					        sheets.Add(sheet);
 					    }
 					}
@@ -203,8 +203,8 @@ namespace GoogleSheets {
                 }
                 if (folderIds.GetCount() > 0)
                 {
-                    dbf.YT("query", "mimeType='application/vnd.google-apps.spreadsheet'");
-                    string query = dbf.Hr("query");
+                    dbf.AddEntry("query", "mimeType='application/vnd.google-apps.spreadsheet'");
+                    string query = dbf.GetEntry("query");
                     query += " AND (";
                     for (int i = 0; i < folderIds.GetCount(); i++)
                     {
@@ -217,7 +217,7 @@ namespace GoogleSheets {
                             query += "('" + folderIds.ItemAt(i) + "' in parents))";
                         }
                     }
-                    dbf.YT("query", query);
+                    dbf.AddEntry("query", query);
                 }
                 else
                 {
@@ -234,7 +234,7 @@ namespace GoogleSheets {
 				// back without a token.
 				while (nextPageToken != null)
 				{
-					dbf.YT("NextPageToken", nextPageToken);
+					dbf.AddEntry("NextPageToken", nextPageToken);
 					P.RunWithListener(new ListResourcesOperation(), dbf, this);
 				}
 			}
@@ -250,8 +250,8 @@ namespace GoogleSheets {
 		{
 			// Name lookups build on the query already in dbf and remove it afterwards, so later
 			// requests do not inherit the name filter.
-			dbf.YT("query", BuildNameQuery(names, dbf));
-			dbf.YT("skipChildren", "true");
+			dbf.AddEntry("query", BuildNameQuery(names, dbf));
+			dbf.AddEntry("skipChildren", "true");
 			Item[] folders = P.RunForRows(new ListResourcesOperation(), dbf, null);
             dbf.HJ("query");
 			ExpressionList<string> ids = new ExpressionList<string>();
@@ -261,8 +261,8 @@ namespace GoogleSheets {
 				{
 					// Ids already given directly are skipped, so a folder named and given by id is
 					// queried only once.
-					if (!folderIds.Contains(folder.Hr("id")))
-						ids.Add(folder.Hr("id"));
+					if (!folderIds.Contains(folder.GetEntry("id")))
+						ids.Add(folder.GetEntry("id"));
 				}
 			}
 			return ids;
@@ -270,7 +270,7 @@ namespace GoogleSheets {
 
 		private ExpressionList<string> ResolveSpreadsheetIds(ExpressionList<string> names)
 		{
-			dbf.YT("query", BuildNameQuery(names, dbf));
+			dbf.AddEntry("query", BuildNameQuery(names, dbf));
 			Item[] files = P.RunForRows(new ListResourcesOperation(), dbf, null);
             dbf.HJ("query");
 			ExpressionList<string> ids = new ExpressionList<string>();
@@ -278,8 +278,8 @@ namespace GoogleSheets {
 			{
 				foreach (Item file in files)
 				{
-					if (!spreadsheetIds.Contains(file.Hr("id")))
-						ids.Add(file.Hr("id"));
+					if (!spreadsheetIds.Contains(file.GetEntry("id")))
+						ids.Add(file.GetEntry("id"));
 				}
 			}
 			return ids;
@@ -292,7 +292,7 @@ namespace GoogleSheets {
 		/// </summary>
 		public static string BuildNameQuery(ExpressionList<string> names, Item request)
 		{
-			string query = request.Hr("query");
+			string query = request.GetEntry("query");
 			if (!ErrorContext.fY(query))
 			{
 				query += " AND (";
@@ -522,8 +522,8 @@ namespace GoogleSheets {
 		/// </summary>
 		public override void ProcessRow(Item row)
 		{
-			nextPageToken = row.Hr("NextPageToken");
-			if (ErrorContext.YP(row.Hr("mimetype"), "application/vnd.google-apps.spreadsheet"))
+			nextPageToken = row.GetEntry("NextPageToken");
+			if (ErrorContext.YP(row.GetEntry("mimetype"), "application/vnd.google-apps.spreadsheet"))
 			{
 				foundSpreadsheets.Add(row);
 			}

@@ -28,11 +28,11 @@ namespace GoogleSheets
 		{
 			foreach (string key in this.textColumns)
 			{
-				string value = a.Hr(key);
+				string value = a.GetEntry(key);
 				if (!ErrorContext.fY(value))
 				{
 					// Every "%" in the value is replaced with nothing, wherever it appears.
-					a.YT(key, ErrorContext.aS(value, "%", ""));
+					a.AddEntry(key, ErrorContext.aS(value, "%", ""));
 				}
 			}
 		}

@@ -96,7 +96,7 @@ namespace GoogleSheets
                             {
                                 string object_item = object_array[object_idx];
                                 {
-                                    header.DetectColumnType(object_item, jd.Hr(object_item));
+                                    header.DetectColumnType(object_item, jd.GetEntry(object_item));
                                 }
                             }
                         }

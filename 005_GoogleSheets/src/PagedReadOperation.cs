@@ -25,12 +25,12 @@ namespace GoogleSheets {
 			Configure(context);
 			N="/";
 			J="get";
-			nextPageToken=dbf.Hr("rows@next");
+			nextPageToken=dbf.GetEntry("rows@next");
 			pageProvider=(PageProvider)(object)context.GetObject("PageProvider");
 			// Page size defaults to 500 when unset or unparsable.
-			defaultPageSize=pageSize=ErrorContext.YD(dbf.Hr("PageSize"),500);
+			defaultPageSize=pageSize=ErrorContext.YD(dbf.GetEntry("PageSize"),500);
 			// Client paging needs both the connection setting and subclass support.
-			clientSidePaging=ErrorContext.Ys(dbf.Hr("UseClientSidePaging"),false)&&SupportsClientPaging();
+			clientSidePaging=ErrorContext.Ys(dbf.GetEntry("UseClientSidePaging"),false)&&SupportsClientPaging();
 		}
 		public virtual void Send() {
 			GetSpreadsheetId();
@@ -85,12 +85,12 @@ namespace GoogleSheets {
 					// Filters on mirror columns are copied into request settings under the
 					// lowercase column name.
 					if(filter.GetColumnInfo()!=null&&ErrorContext.Ys(filter.GetColumnInfo().GetExtraInfo("other:mirror"),false)) {
-						dbf.YT(filter.GetColumnInfo().GetColumnName().ToLower(),filter.GetValue());
+						dbf.AddEntry(filter.GetColumnInfo().GetColumnName().ToLower(),filter.GetValue());
 					}
 				}
 			}
-			dbf.YT("usetransformsink","true");
-			dbf.YT("transform:tableName",((OperationContext)this).M);
+			dbf.AddEntry("usetransformsink","true");
+			dbf.AddEntry("transform:tableName",((OperationContext)this).M);
 			base.s.bJ(dbh);
 			base.s.F(N);
 			base.s.L(J);

@@ -27,7 +27,7 @@ namespace GoogleSheets
 
         public override void ProcessRow(Item a)
         {
-            this.keyValue = a.Hr(this.keyAttribute);
+            this.keyValue = a.GetEntry(this.keyAttribute);
         }
 
         public override void OnStart(IRequestContext a)

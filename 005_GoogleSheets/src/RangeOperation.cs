@@ -203,8 +203,8 @@ namespace GoogleSheets {
     public void ProcessCellEntry(IRequestContext xml) {
       
         Item xmlTag = xml.GetOutputItem();
-        string rowNum = xmlTag.Hr("gs:cell@row");
-        string colNum = xmlTag.Hr("gs:cell@col");
+        string rowNum = xmlTag.GetEntry("gs:cell@row");
+        string colNum = xmlTag.GetEntry("gs:cell@col");
       
         if (HasRowFilter) {
           // needs to be set if we're doing a sheet query
@@ -219,14 +219,14 @@ namespace GoogleSheets {
         
         // The formula is taken only when showformula is on and an input value exists. When
         // showformula is on and the cell has no input value, the value stays empty.
-        if (!ErrorContext.fY(xmlTag.Hr("gs:cell@inputValue")) && ShowFormula) {
+        if (!ErrorContext.fY(xmlTag.GetEntry("gs:cell@inputValue")) && ShowFormula) {
           // note: check the showFormula - because if this is false
           // we want it to fall through to the numeric or text cell value
-          cellValue = xmlTag.Hr("gs:cell@inputValue");
+          cellValue = xmlTag.GetEntry("gs:cell@inputValue");
         } else {
           // not a formula or was a formula but they didn't want the formula back
           if (!ShowFormula) 
-            cellValue = xmlTag.Hr("gs:cell");
+            cellValue = xmlTag.GetEntry("gs:cell");
         }
         CellRegistry.p((object)cellName, (object)cellValue);
 

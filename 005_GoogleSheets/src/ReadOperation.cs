@@ -17,7 +17,7 @@ namespace GoogleSheets {
 			J="get";
 			// A continuation link from a previous call, if any, is taken from the request
 			// settings.
-			nextRowsLink=dbf.Hr("rows@next");
+			nextRowsLink=dbf.GetEntry("rows@next");
 		}
 		public virtual void Send() {
 			BuildRequest();

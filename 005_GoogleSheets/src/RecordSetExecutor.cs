@@ -24,7 +24,7 @@ namespace GoogleSheets
         {
             Item oTracker = ApiRequestFactory.K();
             ErrorContext.az(a.GetInputItem(), oTracker, false);
-            oTracker.YT("FromRecordsAffected", "true");
+            oTracker.AddEntry("FromRecordsAffected", "true");
             // Passing this as the listener makes the inner operation call AddRecord for each row.
             a.RunWithListener(this.innerOperation, oTracker, this);
             // If defaultToOne is set and no records came back, the count written is 1; otherwise
@@ -69,7 +69,7 @@ namespace GoogleSheets
       public static void WriteAffectedRows(IRequestContext context, int count)
         {
             Item header = context.GetOutputItem();
-            header.YT("@affectedrows", "" + count);
+            header.AddEntry("@affectedrows", "" + count);
             context.PushOutput();
         }
 

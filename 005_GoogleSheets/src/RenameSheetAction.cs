@@ -24,9 +24,9 @@ namespace GoogleSheets {
             json.h("/json/requests[0]/updateSheetProperties//fields", "title", CategoryCatalog<CategoryKind>.G);
 
 
-            request.YT("url", dbh);
-            request.YT("requesttype", "post");
-            request.YT("postdata", json.ToString());
+            request.AddEntry("url", dbh);
+            request.AddEntry("requesttype", "post");
+            request.AddEntry("postdata", json.ToString());
 
             oEContext.Run(new ResultStep(), request);
 

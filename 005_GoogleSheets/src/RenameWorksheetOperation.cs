@@ -81,20 +81,20 @@ namespace GoogleSheets
             Item parameters = context.NewItem();
             foreach (string key in context.GetInputItem().HP())
             {
-                parameters.YT(key, context.GetInput(key));
+                parameters.AddEntry(key, context.GetInput(key));
             }
-            parameters.YT("feedlink", feedUrl);
+            parameters.AddEntry("feedlink", feedUrl);
 
             // Find the worksheet
             string editLink = "", rowCount = "", colCount = "";
             string oldName = context.GetInput("oldName");
             foreach (Item sheet in context.RunForRows(new ListWorksheetsOperation(), parameters))
             {
-                if (sheet.Hr("ggl:sheetname").Equals(oldName))
+                if (sheet.GetEntry("ggl:sheetname").Equals(oldName))
                 {
-                    editLink = sheet.Hr("ggl:editlink");
-                    rowCount = sheet.Hr("ggl:rowcount");
-                    colCount = sheet.Hr("ggl:colcount");
+                    editLink = sheet.GetEntry("ggl:editlink");
+                    rowCount = sheet.GetEntry("ggl:rowcount");
+                    colCount = sheet.GetEntry("ggl:colcount");
                     break;
                 }
             }
@@ -105,7 +105,7 @@ namespace GoogleSheets
             }
 
             // Set the old sheet name
-            parameters.YT("sheetname", oldName);
+            parameters.AddEntry("sheetname", oldName);
 
             string newName = context.GetInput("newName");
             string xml = BuildWorksheetXml(newName, rowCount, colCount);

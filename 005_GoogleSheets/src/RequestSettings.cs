@@ -117,31 +117,31 @@ namespace GoogleSheets
 		/// </summary>
 		public void LoadSettings(Item c)
 		{
-			if (ErrorContext.fY(this.requestType) && !ErrorContext.fY(c.Hr("requesttype")))
+			if (ErrorContext.fY(this.requestType) && !ErrorContext.fY(c.GetEntry("requesttype")))
 			{
-				this.requestType = c.Hr("requesttype");
+				this.requestType = c.GetEntry("requesttype");
 			}
 
-			if (ErrorContext.fY(this.postData) && !ErrorContext.fY(c.Hr("postdata")))
+			if (ErrorContext.fY(this.postData) && !ErrorContext.fY(c.GetEntry("postdata")))
 			{
-				this.postData = c.Hr("postdata");
+				this.postData = c.GetEntry("postdata");
 			}
 
-			if (ErrorContext.fY(this.baseUrl) && !ErrorContext.fY(c.Hr("baseurl")))
+			if (ErrorContext.fY(this.baseUrl) && !ErrorContext.fY(c.GetEntry("baseurl")))
 			{
-				this.baseUrl = c.Hr("baseurl");
+				this.baseUrl = c.GetEntry("baseurl");
 			}
 
-			if (ErrorContext.fY(this.age) && !ErrorContext.fY(c.Hr("url")))
+			if (ErrorContext.fY(this.age) && !ErrorContext.fY(c.GetEntry("url")))
 			{
-				this.age = c.Hr("url");
+				this.age = c.GetEntry("url");
 			}
 
 			// Once true, this flag is never read again; a stored false lets a later call reread
 			// it.
-			if (!this.useTransformSink && !ErrorContext.fY(c.Hr("usetransformsink")))
+			if (!this.useTransformSink && !ErrorContext.fY(c.GetEntry("usetransformsink")))
 			{
-				this.useTransformSink = ErrorContext.Ys(c.Hr("usetransformsink"), false);
+				this.useTransformSink = ErrorContext.Ys(c.GetEntry("usetransformsink"), false);
 			}
 
 			if (this.repeatElements.GetCount() == 0)

@@ -21,8 +21,8 @@ namespace GoogleSheets
 					int index = 0;
 					while (index < columns.Length)
 					{
-						leftValue = left.Hr(columns[index]);
-						rightValue = right.Hr(columns[index]);
+						leftValue = left.GetEntry(columns[index]);
+						rightValue = right.GetEntry(columns[index]);
 						// Column values compare by string.CompareTo, which is culture-sensitive,
 						// and the first column that differs decides the order.
 						compareTmp = leftValue.CompareTo(rightValue);
@@ -50,7 +50,7 @@ namespace GoogleSheets
 		{
 			try
 			{
-				return row.Hr("ColumnName");
+				return row.GetEntry("ColumnName");
 			}
 			catch (ApiException)
 			{

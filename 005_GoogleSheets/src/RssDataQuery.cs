@@ -887,7 +887,7 @@ internal class RssDataQuery
         {
             throw new ParameterMissingException("Internal error. xmlDoc must be initialized before calling GetValueFromResponse.");
         }
-        if (Source != null && Source.GetOutputItem().Hr("attrName") != null)
+        if (Source != null && Source.GetOutputItem().GetEntry("attrName") != null)
         {
             return;
         }

@@ -62,7 +62,7 @@ namespace GoogleSheets
 					e = (int)a.Ha()[s];
 					this.nameToOrdinal.R(s, e);
 					this.ordinalToName.R(e, s);
-					this.registry.DetectColumnType(s, a.Hr(s));
+					this.registry.DetectColumnType(s, a.GetEntry(s));
 				}
 			}
 		}

@@ -35,9 +35,9 @@ namespace GoogleSheets {
 
             Item ojDCxt = olEContext.NewItem();
             ErrorContext.az(olEContext.GetInputItem(), ojDCxt, false);
-            ojDCxt.YT("url", "https://sheets.googleapis.com/v4/spreadsheets/" + sSpreadsheetId + ":batchUpdate");
-            ojDCxt.YT("postdata", json.ToString());
-            ojDCxt.YT("requesttype", "post");
+            ojDCxt.AddEntry("url", "https://sheets.googleapis.com/v4/spreadsheets/" + sSpreadsheetId + ":batchUpdate");
+            ojDCxt.AddEntry("postdata", json.ToString());
+            ojDCxt.AddEntry("requesttype", "post");
             // Unlike the actions above, this one registers no OnResponse callback.
             olEContext.Run(new ResultStep(), ojDCxt);
         }
@@ -49,10 +49,10 @@ namespace GoogleSheets {
         public static void Dispatch(IRequestContext ctx, Item ojDcxt, string spreadsheetID, string sheetId, string columnCount, string rowCount) {
             Item o = ctx.NewItem();
             ErrorContext.az(ojDcxt, o, false);
-            o.YT("SpreadSheetId", spreadsheetID);
-            o.YT("SheetId", sheetId);
-            o.YT("ColumnCount", columnCount);
-            o.YT("RowCount", rowCount);
+            o.AddEntry("SpreadSheetId", spreadsheetID);
+            o.AddEntry("SheetId", sheetId);
+            o.AddEntry("ColumnCount", columnCount);
+            o.AddEntry("RowCount", rowCount);
             ctx.Run(new SheetDimensionsAction(), o);
 
         }

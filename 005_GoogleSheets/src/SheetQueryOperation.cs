@@ -173,9 +173,9 @@ namespace GoogleSheets
         public void ProcessCellEntry(IRequestContext context)
         {
             Item row = context.GetOutputItem();
-            if (!ErrorContext.fY(row.Hr("")))
+            if (!ErrorContext.fY(row.GetEntry("")))
             {
-                row.YT("ggl:rowid", row.Hr(""));
+                row.AddEntry("ggl:rowid", row.GetEntry(""));
                 row.HJ("");
             }
 

@@ -68,7 +68,7 @@ namespace GoogleSheets
 
       ApiKey = base.u.GetConnectionProperty("APIKey");
       PercentToString = base.u.xx("PercentToString", false);
-      dbf.YT("usetransformsink", "true");
+      dbf.AddEntry("usetransformsink", "true");
       this.LoadSettings();
       // Registers the JSON error paths with EQUALS matching, so a retry happens only when the code
       // equals one of the listed values exactly.
@@ -155,8 +155,8 @@ namespace GoogleSheets
       // Stored procedures and table names that are empty or equal to "sheets" stop after the
       // settings and column setup, so Range and Table stay unset in those cases.
       bool isProcedure = false;
-      ShowEmptyRows = ErrorContext.Ys(dbf.Hr("showEmptyRows"), false);
-      HasHeader = ErrorContext.Ys(dbf.Hr("header"), true);
+      ShowEmptyRows = ErrorContext.Ys(dbf.GetEntry("showEmptyRows"), false);
+      HasHeader = ErrorContext.Ys(dbf.GetEntry("header"), true);
       PageSize = ErrorContext.YD(base.u.GetConnectionProperty("PageSize"), 1000);
 
       //The following should only happen here if we do not have a stored procedure.
@@ -168,7 +168,7 @@ namespace GoogleSheets
       if (!skipStatement)
       {
         dbg = SqlApiHelpers.GetColumnSet(P, l.GetStatement().GetTableName());
-        dbf.YT("transform:colcount", dbg.A() + "");
+        dbf.AddEntry("transform:colcount", dbg.A() + "");
         this.ValidateColumns();
       }
 
@@ -240,7 +240,7 @@ namespace GoogleSheets
 
           foreach (string key in keys)
           {
-            filters.R(key.ToLower(), new FilterEntry(key, row.Hr(key), EvdeFen.Sql.ComparisonType.EQUAL, dbg.R(key)));
+            filters.R(key.ToLower(), new FilterEntry(key, row.GetEntry(key), EvdeFen.Sql.ComparisonType.EQUAL, dbg.R(key)));
           }
         }
       }
@@ -316,7 +316,7 @@ namespace GoogleSheets
         {
           // When the sheet has a header, an unknown column is an error. Without a header, the
           // column name is treated as a column letter and a column is created on the fly.
-          known = ErrorContext.Ys(dbf.Hr("Header"), true);
+          known = ErrorContext.Ys(dbf.GetEntry("Header"), true);
 
           if (known)
           {
@@ -379,7 +379,7 @@ namespace GoogleSheets
       else //We want to scan.
       {
         int offset = 0, rowCount = 0;
-        bool hasHeader = ErrorContext.Ys(dbf.Hr("Header"), true);
+        bool hasHeader = ErrorContext.Ys(dbf.GetEntry("Header"), true);
 
         check = (l != null) && (l.GetStatementType() == EvdeFen.Sql.StatementType.SELECT);
 
@@ -402,7 +402,7 @@ namespace GoogleSheets
         {
           // Writes that are not SELECTs scan the RowScanDepth setting, which defaults to 100 rows,
           // plus one more row for the header when there is one.
-          rowCount = ErrorContext.YD(dbf.Hr("RowScanDepth"), 100);
+          rowCount = ErrorContext.YD(dbf.GetEntry("RowScanDepth"), 100);
         }
 
         check = hasHeader;
@@ -427,7 +427,7 @@ namespace GoogleSheets
         {
         }
 
-        Range = new A1Range((SheetsFormatter.BuildRangeA1(dbf.Hr("Orientation"), offset, rowCount)));
+        Range = new A1Range((SheetsFormatter.BuildRangeA1(dbf.GetEntry("Orientation"), offset, rowCount)));
       }
     }
 
@@ -466,14 +466,14 @@ namespace GoogleSheets
     /// </summary>
     public static string BuildReadQueryString(Item request) //Data options for retrieving from a file.
     {
-      string query = "valueRenderOption=" + request.Hr("ValueRenderOption") + "&dateTimeRenderOption=" + request.Hr("DateTimeRenderOption")
-      + "&majorDimension=" + request.Hr("Orientation") + "&prettyPrint=false" + BuildKeyParameter(request);
+      string query = "valueRenderOption=" + request.GetEntry("ValueRenderOption") + "&dateTimeRenderOption=" + request.GetEntry("DateTimeRenderOption")
+      + "&majorDimension=" + request.GetEntry("Orientation") + "&prettyPrint=false" + BuildKeyParameter(request);
       return query;
     }
 
     public static string BuildWriteQueryString(Item request)
     {
-      string query = "valueInputOption=" + request.Hr("ValueInputOption") + "&responseValueRenderOption=" + request.Hr("ValueRenderOption") + "&responseDateTimeRenderOption=" + request.Hr("DateTimeRenderOption")
+      string query = "valueInputOption=" + request.GetEntry("ValueInputOption") + "&responseValueRenderOption=" + request.GetEntry("ValueRenderOption") + "&responseDateTimeRenderOption=" + request.GetEntry("DateTimeRenderOption")
       + "&includeValuesInResponse=True" + BuildKeyParameter(request); //To be used in Insert and Update.
       return query;
     }
@@ -481,7 +481,7 @@ namespace GoogleSheets
     private static string BuildKeyParameter(Item request)
     {
       // An empty API key leaves out the &key parameter altogether rather than sending it blank.
-      string parameter = ErrorContext.fY(request.Hr("APIKey")) ? "" : ("&key=" + request.Hr("APIKey"));
+      string parameter = ErrorContext.fY(request.GetEntry("APIKey")) ? "" : ("&key=" + request.GetEntry("APIKey"));
       return parameter;
     }
 
@@ -512,7 +512,7 @@ namespace GoogleSheets
 
       if (ordinal == -1)
       {
-        if (ErrorContext.YP(dbf.Hr("orientation"), "COLUMNS"))
+        if (ErrorContext.YP(dbf.GetEntry("orientation"), "COLUMNS"))
         {
           // In COLUMNS orientation, everything after the first character of the column name is
           // parsed as a number.
@@ -538,13 +538,13 @@ namespace GoogleSheets
     /// </summary>
     protected internal void ExpandRangeIfNeeded(Item row, string columnName)
     {
-      string orientation = dbf.Hr("Orientation");
+      string orientation = dbf.GetEntry("Orientation");
 
-      bool check = ErrorContext.Ys(dbf.Hr("AutoAdjustRange"), false);
+      bool check = ErrorContext.Ys(dbf.GetEntry("AutoAdjustRange"), false);
 
       if (check)
       {
-        int rowId = ErrorContext.YD(row.Hr("id"), 0);
+        int rowId = ErrorContext.YD(row.GetEntry("id"), 0);
         int columnIndex = GetColumnOrdinal(columnName);
 
         // Columns and rows swap roles in COLUMNS orientation. Sizes reported as -1 (unknown) never
@@ -568,8 +568,8 @@ namespace GoogleSheets
     protected internal static void RecordErrors(Item row, GrowableList<Item> results)
     {
       //Success/Failure
-      row.YT("ErrorMessage", row.Hr("message")); //Message will be null if there is no error.
-      row.YT("Success", row.HG("message") == 0 ? "True" : "False");
+      row.AddEntry("ErrorMessage", row.GetEntry("message")); //Message will be null if there is no error.
+      row.AddEntry("Success", row.HG("message") == 0 ? "True" : "False");
       results.Add(row);
     }
     #endregion //Methods

@@ -68,11 +68,11 @@ namespace GoogleSheets {
 				list.Add(new TableInfo(connection.GetCatalogName(), connection.GetSchemaName(), title, title.StartsWith("sys_", StringComparison.OrdinalIgnoreCase) ? "SYSTEM TABLE" : "TABLE", null, Info(script, "description"), false, null));
 			}
 			foreach (Item row in Run("MELMETRO.GOOGLESHEETSADOOPS.LISTTABLES", Input(), null)) {
-				string name = row.Hr("TableName");
+				string name = row.GetEntry("TableName");
 				if (ErrorContext.fY(name)) continue;
 				Hashtable extra = new Hashtable(StringComparer.OrdinalIgnoreCase);
-				foreach (string key in row.HP()) if (key.IndexOf(':') > 0) extra[key] = row.Hr(key);
-				list.Add(new TableInfo(connection.GetCatalogName(), connection.GetSchemaName(), name, "TABLE", null, row.Hr("Description"), false, extra));
+				foreach (string key in row.HP()) if (key.IndexOf(':') > 0) extra[key] = row.GetEntry(key);
+				list.Add(new TableInfo(connection.GetCatalogName(), connection.GetSchemaName(), name, "TABLE", null, row.GetEntry("Description"), false, extra));
 			}
 			return list.ToArray();
 		}
@@ -92,16 +92,16 @@ namespace GoogleSheets {
 				result = ScriptColumns(table, script, "data");
 			} else {
 				Item input = Input();
-				input.YT("table", table);
-				input.YT("TableName", table);
+				input.AddEntry("table", table);
+				input.AddEntry("TableName", table);
 				List<ColumnInfo> list = new List<ColumnInfo>();
 				foreach (Item row in Run("MELMETRO.GOOGLESHEETSADOOPS.LISTCOLUMNS", input, null)) {
-					if (ErrorContext.fY(row.Hr("ColumnName"))) continue;
+					if (ErrorContext.fY(row.GetEntry("ColumnName"))) continue;
 					RequestParameters extra = new RequestParameters();
-					foreach (string key in row.HP()) if (key.IndexOf(':') > 0) extra.Add(key, row.Hr(key));
-					list.Add(ColumnFactory.Create(connection.GetCatalogName(), connection.GetSchemaName(), table, row.Hr("ColumnName"), ErrorContext.YI(row.Hr("ColumnSize"), "-1"),
-						ErrorContext.YD(row.Hr("Ordinal"), list.Count + 1) - 1, ErrorContext.YI(row.Hr("DataTypeName"), "string"), ErrorContext.Ys(row.Hr("IsKey"), false), true, null,
-						row.Hr("Description"), null, null, ErrorContext.Ys(row.Hr("IsReadOnly"), false), extra, false));
+					foreach (string key in row.HP()) if (key.IndexOf(':') > 0) extra.Add(key, row.GetEntry(key));
+					list.Add(ColumnFactory.Create(connection.GetCatalogName(), connection.GetSchemaName(), table, row.GetEntry("ColumnName"), ErrorContext.YI(row.GetEntry("ColumnSize"), "-1"),
+						ErrorContext.YD(row.GetEntry("Ordinal"), list.Count + 1) - 1, ErrorContext.YI(row.GetEntry("DataTypeName"), "string"), ErrorContext.Ys(row.GetEntry("IsKey"), false), true, null,
+						row.GetEntry("Description"), null, null, ErrorContext.Ys(row.GetEntry("IsReadOnly"), false), extra, false));
 				}
 				result = list.ToArray();
 			}
@@ -126,10 +126,10 @@ namespace GoogleSheets {
 			List<SpParameterInfo> list = new List<SpParameterInfo>();
 			if (script == null) return list.ToArray();
 			foreach (Item row in new MetadataReader(connection, null).R(script)) {
-				if (!StringHelper.EqualsIgnoreCase(row.Hr("info:type"), "input")) continue;
-				string type = ErrorContext.YI(row.Hr("info:datatype"), "string");
-				list.Add(new SpParameterInfo(list.Count + 1, null, connection.GetCatalogName(), connection.GetSchemaName(), procedure, row.Hr("info:name"), 1,
-					ColumnFactory.DataType(type), 2000, 0, true, ErrorContext.Ys(row.Hr("info:required"), false), type, row.Hr("info:description"), null));
+				if (!StringHelper.EqualsIgnoreCase(row.GetEntry("info:type"), "input")) continue;
+				string type = ErrorContext.YI(row.GetEntry("info:datatype"), "string");
+				list.Add(new SpParameterInfo(list.Count + 1, null, connection.GetCatalogName(), connection.GetSchemaName(), procedure, row.GetEntry("info:name"), 1,
+					ColumnFactory.DataType(type), 2000, 0, true, ErrorContext.Ys(row.GetEntry("info:required"), false), type, row.GetEntry("info:description"), null));
 			}
 			return list.ToArray();
 		}
@@ -140,17 +140,17 @@ namespace GoogleSheets {
 			Item input = Input();
 			if (parameters != null)
 				foreach (QueryParameter p in parameters)
-					if (p.GetOriginalValue() != null) input.YT(p.GetName().TrimStart('@'), Convert.ToString(p.GetOriginalValue(), CultureInfo.InvariantCulture));
+					if (p.GetOriginalValue() != null) input.AddEntry(p.GetName().TrimStart('@'), Convert.ToString(p.GetOriginalValue(), CultureInfo.InvariantCulture));
 			if (query.IsStoredProcedure()) {
 				string name = query.GetExec().GetSPName();
 				string script = scripts.GetSchema(name + ".MIROREL");
 				if (script == null) throw new ApiException("", "The stored procedure [" + name + "] does not exist.");
 				// The arguments written in the EXEC statement ([@]name = value) are inputs too.
 				foreach (SqlColumn argument in query.GetExec().GetColumns())
-					if (argument.GetValueExpr() != null) input.YT(argument.GetColumnName().TrimStart('@'), argument.GetValueExpr().Evaluate().GetValueAsString(null));
+					if (argument.GetValueExpr() != null) input.AddEntry(argument.GetColumnName().TrimStart('@'), argument.GetValueExpr().Evaluate().GetValueAsString(null));
 				// An input the procedure declares with a default and is not given takes its default.
 				foreach (Item declared in new MetadataReader(connection, null).R(Info(script, null) ?? script))
-					if (StringHelper.EqualsIgnoreCase(declared.Hr("info:type"), "input") && !ErrorContext.fY(declared.Hr("info:name"))) Default(input, declared.Hr("info:name"), declared.Hr("default"));
+					if (StringHelper.EqualsIgnoreCase(declared.GetEntry("info:type"), "input") && !ErrorContext.fY(declared.GetEntry("info:name"))) Default(input, declared.GetEntry("info:name"), declared.GetEntry("default"));
 				return new RowResultSet(ScriptColumns(name, script, "output"), RunScript(script, null, input, query));
 			}
 			string table = query.GetStatement().GetTableName();
@@ -172,13 +172,13 @@ namespace GoogleSheets {
 				if (select != null && !connection.xx("SupportEnhancedSQL", true) && (select.GetCriteria() != null || (select.GetOrderBy() != null && select.GetOrderBy().Size() > 0)
 					|| !select.IsAsteriskQuery() || ((select.GetLimit() >= 0 || select.GetOffset() > 0) && !connection.xx("ShowEmptyRows", false))))
 					throw new ApiException("", "A SELECT on a sheet with a WHERE, ORDER BY, LIMIT, OFFSET or column list needs SupportEnhancedSQL=true.");
-				input.YT("TableName", table);
+				input.AddEntry("TableName", table);
 				rows = RunStatement(query, input);
 			}
 			if (query.GetStatementType() != StatementType.SELECT) {
 				connection.SetLastBatch(new BatchInfo(query.GetStatement().GetTable(), rows, null, query));
 				long affected = 0;
-				foreach (Item row in rows) if (row.Hr("@affectedrows") != null) affected += ErrorContext.YD(row.Hr("@affectedrows"), 0);
+				foreach (Item row in rows) if (row.GetEntry("@affectedrows") != null) affected += ErrorContext.YD(row.GetEntry("@affectedrows"), 0);
 				return new RowCountResultSet(kept > 0 ? kept : affected);
 			}
 			return new RowResultSet(GetColumns(null, null, table), rows);
@@ -243,7 +243,7 @@ namespace GoogleSheets {
 
 		private List<Item> RunScript(string script, string method, Item input, SqlParser query) {
 			// A mirorel:check block runs only when its attribute (an _input. one: the input) has a value.
-			string part = Regex.Replace(Part(script, method), "<mirorel:check\\s+attr=\"(?:_input\\.)?([^\"]*)\"\\s*>(.*?)</mirorel:check>", m => ErrorContext.fY(input.Hr(m.Groups[1].Value)) ? "" : m.Groups[2].Value, RegexOptions.Singleline);
+			string part = Regex.Replace(Part(script, method), "<mirorel:check\\s+attr=\"(?:_input\\.)?([^\"]*)\"\\s*>(.*?)</mirorel:check>", m => ErrorContext.fY(input.GetEntry(m.Groups[1].Value)) ? "" : m.Groups[2].Value, RegexOptions.Singleline);
 			List<Item> rows = new List<Item>();
 			foreach (Match step in Step.Matches(part)) {
 				Dictionary<string, string> a = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
@@ -254,7 +254,7 @@ namespace GoogleSheets {
 					string name = value.StartsWith("_input.") ? value.Substring(7) : value;
 					string setValue;
 					a.TryGetValue("value", out setValue);
-					if (!value.StartsWith("_input.") || ErrorContext.fY(input.Hr(name))) input.YT(name, setValue ?? "");
+					if (!value.StartsWith("_input.") || ErrorContext.fY(input.GetEntry(name))) input.AddEntry(name, setValue ?? "");
 				} else if (step.Groups[1].Value != "set" && a.TryGetValue("op", out value)) {
 					rows.AddRange(Run(OperationKey(value), Copy(input), query));
 				}
@@ -289,7 +289,7 @@ namespace GoogleSheets {
 		/// <summary>The input of an operation: the connection's settings, with the defaults the requests need.</summary>
 		private Item Input() {
 			Item input = new Item();
-			foreach (string name in connection.ListConnectionPropertyNames()) input.YT(name, connection.GetConnectionProperty(name));
+			foreach (string name in connection.ListConnectionPropertyNames()) input.AddEntry(name, connection.GetConnectionProperty(name));
 			Default(input, "Header", "true");
 			Default(input, "Orientation", "ROWS");
 			Default(input, "ValueRenderOption", "FORMATTED_VALUE");
@@ -311,7 +311,7 @@ namespace GoogleSheets {
 			new string[] { "sslcert", "SSLServerCert" }, new string[] { "timeout", "Timeout" }, new string[] { "logfile", "Logfile" }, new string[] { "verbosity", "Verbosity" } };
 
 		private static void Default(Item input, string name, string value) {
-			if (ErrorContext.fY(input.Hr(name)) && value != null) input.YT(name, value);
+			if (ErrorContext.fY(input.GetEntry(name)) && value != null) input.AddEntry(name, value);
 		}
 
 		private static Item Copy(Item input) {
@@ -329,12 +329,12 @@ namespace GoogleSheets {
 				return list.ToArray();
 			}
 			foreach (Item row in new MetadataReader(connection, null).R(Info(script, null) ?? script)) {
-				if (!StringHelper.EqualsIgnoreCase(row.Hr("info:type"), kind)) continue;
+				if (!StringHelper.EqualsIgnoreCase(row.GetEntry("info:type"), kind)) continue;
 				RequestParameters extra = new RequestParameters();
-				foreach (string key in row.HP()) if (key.StartsWith("other:", StringComparison.OrdinalIgnoreCase)) extra.Add(key, row.Hr(key));
-				list.Add(ColumnFactory.Create(connection.GetCatalogName(), connection.GetSchemaName(), table, row.Hr("info:name"), ErrorContext.YI(row.Hr("info:columnsize"), "-1"), list.Count,
-					ErrorContext.YI(row.Hr("info:datatype"), "string"), ErrorContext.Ys(row.Hr("info:iskey"), false), true, null, row.Hr("info:description"), null, null,
-					ErrorContext.Ys(row.Hr("info:isreadonly"), false), extra, false));
+				foreach (string key in row.HP()) if (key.StartsWith("other:", StringComparison.OrdinalIgnoreCase)) extra.Add(key, row.GetEntry(key));
+				list.Add(ColumnFactory.Create(connection.GetCatalogName(), connection.GetSchemaName(), table, row.GetEntry("info:name"), ErrorContext.YI(row.GetEntry("info:columnsize"), "-1"), list.Count,
+					ErrorContext.YI(row.GetEntry("info:datatype"), "string"), ErrorContext.Ys(row.GetEntry("info:iskey"), false), true, null, row.GetEntry("info:description"), null, null,
+					ErrorContext.Ys(row.GetEntry("info:isreadonly"), false), extra, false));
 			}
 			return list.ToArray();
 		}
@@ -393,7 +393,7 @@ namespace GoogleSheets {
 			}
 			if (column == null || column is SqlFormulaColumn || value is SqlColumn || value == null) return;
 			SqlValue v = value.Evaluate();
-			if (v.GetValueType() != SqlValueType.NULL) input.YT(column.GetColumnName(), v.GetValueAsString(""));
+			if (v.GetValueType() != SqlValueType.NULL) input.AddEntry(column.GetColumnName(), v.GetValueAsString(""));
 		}
 	}
 
@@ -423,7 +423,7 @@ namespace GoogleSheets {
 		public object GetValue(int colIndex) { return GetValue(colIndex, columns[colIndex].GetDataType()); }
 
 		public object GetValue(int colIndex, int dataType) {
-			string text = rows[index].Hr(columns[colIndex].GetColumnName());
+			string text = rows[index].GetEntry(columns[colIndex].GetColumnName());
 			if (text == null) return null;
 			try {
 				switch (dataType) {

@@ -16,7 +16,7 @@ namespace GoogleSheets {
 			KeyEnumerator keys = this.d.j().n();
 			while (keys.HS()) {
 				FilterEntry entry = this.d.j().m((string)keys.HQ());
-				row.YT(entry.GetKey(), entry.GetValue());
+				row.AddEntry(entry.GetKey(), entry.GetValue());
 			}
 			this.HandleRows(new Item[] { row });
 		}
@@ -24,20 +24,20 @@ namespace GoogleSheets {
 		public override void HandleRows(Item[] rows) {
 			if (rows != null) foreach (Item row in rows) rowsToSend.Add(row);
 			BatchBuilder batch = new BatchBuilder();
-			batch.h("/json/majorDimension", ErrorContext.YI(dbf.Hr("Orientation"), "ROWS"), CategoryCatalog<CategoryKind>.G);
+			batch.h("/json/majorDimension", ErrorContext.YI(dbf.GetEntry("Orientation"), "ROWS"), CategoryCatalog<CategoryKind>.G);
 			int index = 0;
 			foreach (Item row in rowsToSend) {
 				foreach (string column in row.HP()) {
 					if (ErrorContext.YP(column, "Id")) continue;
-					string value = row.Hr(column);
+					string value = row.GetEntry(column);
 					if (value == null) continue;
 					batch.h("/json/values[" + index + "][" + (this.GetColumnOrdinal(column) - 1) + "]", ConnectionHelpers.FormatDate(dbf, value), CategoryCatalog<CategoryKind>.G);
 				}
 				index++;
 			}
 			dbh = "https://sheets.googleapis.com/v4/spreadsheets/" + GetSpreadsheetId() + "/values/" + ErrorContext.fV("'" + GetSheetName() + "'!" + Range.ToA1Notation()) + ":append?" + SheetsConnection.BuildWriteQueryString(dbf);
-			dbf.YT("postdata", batch.ToString());
-			dbf.YT("header", "false");
+			dbf.AddEntry("postdata", batch.ToString());
+			dbf.AddEntry("header", "false");
 			J = "POST";
 			N = "/json/updates";
 			singleRowResult = true;
@@ -67,7 +67,7 @@ namespace GoogleSheets {
 
 		public override void DeleteRows(Item[] rows) {
 			ExpressionList<string> ids = new ExpressionList<string>();
-			if (rows != null) foreach (Item row in rows) { ids.Add(row.Hr("id")); ResultRows.Add(row); }
+			if (rows != null) foreach (Item row in rows) { ids.Add(row.GetEntry("id")); ResultRows.Add(row); }
 			BuildDelete(ids.ToArray());
 		}
 
@@ -77,7 +77,7 @@ namespace GoogleSheets {
 			for (int i = 0; i < ids.Length; i++) places[i] = ErrorContext.PM(ids[i]);
 			Array.Sort(places);
 			Array.Reverse(places);
-			string dimension = ErrorContext.YP(dbf.Hr("Orientation"), "COLUMNS") ? "COLUMNS" : "ROWS";
+			string dimension = ErrorContext.YP(dbf.GetEntry("Orientation"), "COLUMNS") ? "COLUMNS" : "ROWS";
 			BatchBuilder batch = new BatchBuilder();
 			for (int i = 0; i < places.Length; i++) {
 				string path = "/json/requests[" + i + "]/deleteDimension/range/";
@@ -86,9 +86,9 @@ namespace GoogleSheets {
 				batch.h(path + "startIndex", (places[i] - 1) + "", CategoryCatalog<CategoryKind>.a);
 				batch.h(path + "endIndex", places[i] + "", CategoryCatalog<CategoryKind>.a);
 			}
-			dbh = "https://sheets.googleapis.com/v4/spreadsheets/" + GetSpreadsheetId() + ":batchUpdate" + (ErrorContext.fY(dbf.Hr("APIKey")) ? "" : "?key=" + dbf.Hr("APIKey"));
-			dbf.YT("postdata", batch.ToString());
-			dbf.YT("header", "false");
+			dbh = "https://sheets.googleapis.com/v4/spreadsheets/" + GetSpreadsheetId() + ":batchUpdate" + (ErrorContext.fY(dbf.GetEntry("APIKey")) ? "" : "?key=" + dbf.GetEntry("APIKey"));
+			dbf.AddEntry("postdata", batch.ToString());
+			dbf.AddEntry("header", "false");
 			J = "POST";
 			N = "/json/";
 		}
@@ -108,9 +108,9 @@ namespace GoogleSheets {
 			SheetsConnection.AddStandardHandlers(null, step);
 			step.L(new SchemaRowProcessor());
 			this.L = step;
-			dbf.YT("TableName", M);
+			dbf.AddEntry("TableName", M);
 			// The schema step knows the key by the name the row writers give the first column.
-			if (ErrorContext.fY(dbf.Hr("PrimaryKey"))) dbf.YT("PrimaryKey", ErrorContext.YI(dbf.Hr("primaryKeyIdentifier"), "id"));
+			if (ErrorContext.fY(dbf.GetEntry("PrimaryKey"))) dbf.AddEntry("PrimaryKey", ErrorContext.YI(dbf.GetEntry("primaryKeyIdentifier"), "id"));
 			dbh = BuildSpreadsheetUrl() + "?" + SheetsConnection.BuildReadQueryString(dbf);
 			N = "/json/values";
 		}
@@ -127,7 +127,7 @@ namespace GoogleSheets {
 	internal class ListSheetsOperation : SheetsConnection, IApiMethod {
 		public override void Process(IRequestContext context) {
 			Configure(context);
-			string id = ErrorContext.YI(dbf.Hr("spreadsheetid"), "");
+			string id = ErrorContext.YI(dbf.GetEntry("spreadsheetid"), "");
 			if (id.Length == 0) {
 				string[] ids = ErrorContext.KY(ErrorContext.YI(u == null ? null : u.GetConnectionProperty("Spreadsheet"), ""), ",");
 				foreach (string one in ids) if (!ErrorContext.fY(one)) List(one.Trim());
@@ -139,8 +139,8 @@ namespace GoogleSheets {
 		private void List(string spreadsheetId) {
 			Item request = P.NewItem();
 			ConnectionHelpers.CopyParameters(dbf, request);
-			request.YT("url", "https://sheets.googleapis.com/v4/spreadsheets/" + spreadsheetId + "?includeGridData=false" + (ErrorContext.fY(dbf.Hr("APIKey")) ? "" : "&key=" + dbf.Hr("APIKey")));
-			request.YT("requesttype", "GET");
+			request.AddEntry("url", "https://sheets.googleapis.com/v4/spreadsheets/" + spreadsheetId + "?includeGridData=false" + (ErrorContext.fY(dbf.GetEntry("APIKey")) ? "" : "&key=" + dbf.GetEntry("APIKey")));
+			request.AddEntry("requesttype", "GET");
 			string body = SheetsHttp.Get(P, request);
 			System.Xml.Linq.XElement root = SheetsHttp.Parse(body);
 			string title = SheetsHttp.Text(root, "properties", "title");

@@ -238,51 +238,51 @@ namespace GoogleSheets
 		{
 			// The keep-alive default is written first. An explicit UseHTTPKeepAlive property is
 			// written again further down in this method.
-			request.YT("usehttpkeepalive", "true");
-			request.YT("connectionid", connection.GetConnectionProperty("_userconnection"));
+			request.AddEntry("usehttpkeepalive", "true");
+			request.AddEntry("connectionid", connection.GetConnectionProperty("_userconnection"));
 			bool flag = connection is ConnectionHandle;
 			if (flag)
 			{
-				request.YT("connectionpoolkey", ((ConnectionHandle)connection).qq());
+				request.AddEntry("connectionpoolkey", ((ConnectionHandle)connection).qq());
 			}
 			flag = (connection.GetDbOption(DbOptions.HttpInBufferSize) != null);
 			if (flag)
 			{
-				request.YT("HttpInBufferSize", string.Concat((int)connection.GetDbOption(DbOptions.HttpInBufferSize)));
+				request.AddEntry("HttpInBufferSize", string.Concat((int)connection.GetDbOption(DbOptions.HttpInBufferSize)));
 			}
 			// PageSize is copied from the connection only when the request does not already carry
 			// one, so a value set on the request beforehand is kept.
-			flag = (ErrorContext.fY(request.Hr("PageSize")) && !ErrorContext.fY(connection.GetConnectionProperty("PageSize")));
+			flag = (ErrorContext.fY(request.GetEntry("PageSize")) && !ErrorContext.fY(connection.GetConnectionProperty("PageSize")));
 			if (flag)
 			{
-				request.YT("PageSize", connection.GetConnectionProperty("PageSize"));
+				request.AddEntry("PageSize", connection.GetConnectionProperty("PageSize"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("SSLCert")));
 			if (flag)
 			{
-				request.YT("SSLCert", connection.GetConnectionProperty("SSLCert"));
+				request.AddEntry("SSLCert", connection.GetConnectionProperty("SSLCert"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("SSLServerCert")));
 			if (flag)
 			{
 				// SSLServerCert is written under the same SSLCert key as the SSLCert property, and
 				// it is written after it.
-				request.YT("SSLCert", connection.GetConnectionProperty("SSLServerCert"));
+				request.AddEntry("SSLCert", connection.GetConnectionProperty("SSLServerCert"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("Logfile")));
 			if (flag)
 			{
-				request.YT("Logfile", connection.GetConnectionProperty("Logfile"));
+				request.AddEntry("Logfile", connection.GetConnectionProperty("Logfile"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("Verbosity")));
 			if (flag)
 			{
-				request.YT("Verbosity", connection.GetConnectionProperty("Verbosity"));
+				request.AddEntry("Verbosity", connection.GetConnectionProperty("Verbosity"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("FirewallServer")));
 			if (flag)
 			{
-				request.YT("firewall_server", connection.GetConnectionProperty("FirewallServer"));
+				request.AddEntry("firewall_server", connection.GetConnectionProperty("FirewallServer"));
 			}
 			string connectionProperty = connection.GetConnectionProperty("FirewallType");
 			// A FirewallType of NONE, in any letter case, is not passed on. Other values are sent
@@ -290,177 +290,177 @@ namespace GoogleSheets
 			flag = (!ErrorContext.fY(connectionProperty) && !connectionProperty.ToUpper().Equals("NONE"));
 			if (flag)
 			{
-				request.YT("firewall_type", connectionProperty.ToUpper());
+				request.AddEntry("firewall_type", connectionProperty.ToUpper());
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("FirewallUser")));
 			if (flag)
 			{
-				request.YT("firewall_user", connection.GetConnectionProperty("FirewallUser"));
+				request.AddEntry("firewall_user", connection.GetConnectionProperty("FirewallUser"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("FirewallPassword")));
 			if (flag)
 			{
-				request.YT("firewall_password", connection.GetConnectionProperty("FirewallPassword"));
+				request.AddEntry("firewall_password", connection.GetConnectionProperty("FirewallPassword"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("FirewallPort")));
 			if (flag)
 			{
-				request.YT("firewall_port", connection.GetConnectionProperty("FirewallPort"));
+				request.AddEntry("firewall_port", connection.GetConnectionProperty("FirewallPort"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("ProxyAutoDetect")));
 			if (flag)
 			{
-				request.YT("proxy_auto", connection.GetConnectionProperty("ProxyAutoDetect").ToUpper());
+				request.AddEntry("proxy_auto", connection.GetConnectionProperty("ProxyAutoDetect").ToUpper());
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("ProxyAuthScheme")));
 			if (flag)
 			{
-				request.YT("proxy_authscheme", connection.GetConnectionProperty("ProxyAuthScheme").ToUpper());
+				request.AddEntry("proxy_authscheme", connection.GetConnectionProperty("ProxyAuthScheme").ToUpper());
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("ProxySSLType")));
 			if (flag)
 			{
-				request.YT("proxy_ssltype", connection.GetConnectionProperty("ProxySSLType"));
+				request.AddEntry("proxy_ssltype", connection.GetConnectionProperty("ProxySSLType"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("ProxyServer")));
 			if (flag)
 			{
-				request.YT("proxy_server", connection.GetConnectionProperty("ProxyServer"));
+				request.AddEntry("proxy_server", connection.GetConnectionProperty("ProxyServer"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("ProxyUser")));
 			if (flag)
 			{
-				request.YT("proxy_user", connection.GetConnectionProperty("ProxyUser"));
+				request.AddEntry("proxy_user", connection.GetConnectionProperty("ProxyUser"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("ProxyPassword")));
 			if (flag)
 			{
-				request.YT("proxy_password", connection.GetConnectionProperty("ProxyPassword"));
+				request.AddEntry("proxy_password", connection.GetConnectionProperty("ProxyPassword"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("ProxyPort")));
 			if (flag)
 			{
-				request.YT("proxy_port", connection.GetConnectionProperty("ProxyPort"));
+				request.AddEntry("proxy_port", connection.GetConnectionProperty("ProxyPort"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("ProxyExceptions")));
 			if (flag)
 			{
-				request.YT("proxy_exceptions", connection.GetConnectionProperty("ProxyExceptions"));
+				request.AddEntry("proxy_exceptions", connection.GetConnectionProperty("ProxyExceptions"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("Timeout")));
 			if (flag)
 			{
-				request.YT("timeout", connection.GetConnectionProperty("Timeout"));
+				request.AddEntry("timeout", connection.GetConnectionProperty("Timeout"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("HTTPTestFile")));
 			if (flag)
 			{
-				request.YT("__httptestfile", connection.GetConnectionProperty("HTTPTestFile"));
+				request.AddEntry("__httptestfile", connection.GetConnectionProperty("HTTPTestFile"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("GenerateHTTPTestFile")));
 			if (flag)
 			{
-				request.YT("__genhttptestfile", connection.GetConnectionProperty("GenerateHTTPTestFile"));
+				request.AddEntry("__genhttptestfile", connection.GetConnectionProperty("GenerateHTTPTestFile"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("GenerateHTTPTestFileParams")));
 			if (flag)
 			{
-				request.YT("__genhttptestfileparams", connection.GetConnectionProperty("GenerateHTTPTestFileParams"));
+				request.AddEntry("__genhttptestfileparams", connection.GetConnectionProperty("GenerateHTTPTestFileParams"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("UseHTTPLight")));
 			if (flag)
 			{
-				request.YT("UsePlatformHTTP", connection.GetConnectionProperty("UseHTTPLight"));
+				request.AddEntry("UsePlatformHTTP", connection.GetConnectionProperty("UseHTTPLight"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("UseManagedSecurityAPI")));
 			if (flag)
 			{
-				request.YT("usemanagedsecurityapi", connection.GetConnectionProperty("UseManagedSecurityAPI"));
+				request.AddEntry("usemanagedsecurityapi", connection.GetConnectionProperty("UseManagedSecurityAPI"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("UseInternalSecurityAPI")));
 			if (flag)
 			{
-				request.YT("useinternalsecurityapi", connection.GetConnectionProperty("UseInternalSecurityAPI"));
+				request.AddEntry("useinternalsecurityapi", connection.GetConnectionProperty("UseInternalSecurityAPI"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("UseHTTPKeepAlive")));
 			if (flag)
 			{
-				request.YT("usehttpkeepalive", connection.GetConnectionProperty("UseHTTPKeepAlive"));
+				request.AddEntry("usehttpkeepalive", connection.GetConnectionProperty("UseHTTPKeepAlive"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("RecordToFile")));
 			if (flag)
 			{
-				request.YT("recordtofile", connection.GetConnectionProperty("RecordToFile"));
+				request.AddEntry("recordtofile", connection.GetConnectionProperty("RecordToFile"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("kerberosspn")));
 			if (flag)
 			{
-				request.YT("kerberosspn", connection.GetConnectionProperty("kerberosspn"));
+				request.AddEntry("kerberosspn", connection.GetConnectionProperty("kerberosspn"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("kerberostoken")));
 			if (flag)
 			{
-				request.YT("kerberostoken", connection.GetConnectionProperty("kerberostoken"));
+				request.AddEntry("kerberostoken", connection.GetConnectionProperty("kerberostoken"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("kerberoskeytabfile")));
 			if (flag)
 			{
-				request.YT("kerberoskeytabfile", connection.GetConnectionProperty("kerberoskeytabfile"));
+				request.AddEntry("kerberoskeytabfile", connection.GetConnectionProperty("kerberoskeytabfile"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("KerberosKDC")));
 			if (flag)
 			{
-				request.YT("KerberosKDC", connection.GetConnectionProperty("KerberosKDC"));
+				request.AddEntry("KerberosKDC", connection.GetConnectionProperty("KerberosKDC"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("KerberosRealm")));
 			if (flag)
 			{
-				request.YT("KerberosRealm", connection.GetConnectionProperty("KerberosRealm"));
+				request.AddEntry("KerberosRealm", connection.GetConnectionProperty("KerberosRealm"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("OAuthTokenLeaseTime")));
 			if (flag)
 			{
-				request.YT("OAuthTokenLeaseTime", connection.GetConnectionProperty("OAuthTokenLeaseTime"));
+				request.AddEntry("OAuthTokenLeaseTime", connection.GetConnectionProperty("OAuthTokenLeaseTime"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("webservertimeout")));
 			if (flag)
 			{
-				request.YT("webservertimeout", connection.GetConnectionProperty("webservertimeout"));
+				request.AddEntry("webservertimeout", connection.GetConnectionProperty("webservertimeout"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("SSLClientCertType")));
 			if (flag)
 			{
-				request.YT("SSLClientCertType", connection.GetConnectionProperty("SSLClientCertType"));
+				request.AddEntry("SSLClientCertType", connection.GetConnectionProperty("SSLClientCertType"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("SSLClientCert")));
 			if (flag)
 			{
-				request.YT("SSLClientCert", connection.GetConnectionProperty("SSLClientCert"));
+				request.AddEntry("SSLClientCert", connection.GetConnectionProperty("SSLClientCert"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("SSLClientCertPassword")));
 			if (flag)
 			{
-				request.YT("SSLClientCertPassword", connection.GetConnectionProperty("SSLClientCertPassword"));
+				request.AddEntry("SSLClientCertPassword", connection.GetConnectionProperty("SSLClientCertPassword"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("SSLClientCertSubject")));
 			if (flag)
 			{
-				request.YT("SSLClientCertSubject", connection.GetConnectionProperty("SSLClientCertSubject"));
+				request.AddEntry("SSLClientCertSubject", connection.GetConnectionProperty("SSLClientCertSubject"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("SupportEnhancedSQL")));
 			if (flag)
 			{
-				request.YT("SupportEnhancedSQL", connection.GetConnectionProperty("SupportEnhancedSQL"));
+				request.AddEntry("SupportEnhancedSQL", connection.GetConnectionProperty("SupportEnhancedSQL"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("ReturnCatalog")));
 			if (flag)
 			{
-				request.YT("ReturnCatalog", connection.GetConnectionProperty("ReturnCatalog"));
+				request.AddEntry("ReturnCatalog", connection.GetConnectionProperty("ReturnCatalog"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("ReturnSchema")));
 			if (flag)
 			{
-				request.YT("ReturnSchema", connection.GetConnectionProperty("ReturnSchema"));
+				request.AddEntry("ReturnSchema", connection.GetConnectionProperty("ReturnSchema"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("cookies")));
 			if (flag)
@@ -470,17 +470,17 @@ namespace GoogleSheets
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("OEMOAuthSuccess")));
 			if (flag)
 			{
-				request.YT("OEMOAuthSuccess", connection.GetConnectionProperty("OEMOAuthSuccess"));
+				request.AddEntry("OEMOAuthSuccess", connection.GetConnectionProperty("OEMOAuthSuccess"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("OEMOAuthFailure")));
 			if (flag)
 			{
-				request.YT("OEMOAuthFailure", connection.GetConnectionProperty("OEMOAuthFailure"));
+				request.AddEntry("OEMOAuthFailure", connection.GetConnectionProperty("OEMOAuthFailure"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("UserAgent")));
 			if (flag)
 			{
-				request.YT("UserAgent", connection.GetConnectionProperty("UserAgent"));
+				request.AddEntry("UserAgent", connection.GetConnectionProperty("UserAgent"));
 			}
 			ExpressionList<string> propertyNames = connection.ListConnectionPropertyNames();
 			using (ItemEnumerator<string> enumerator = propertyNames.CreateEnumerator())
@@ -500,7 +500,7 @@ namespace GoogleSheets
 						flag = (!ErrorContext.fY(propertyName) && !ErrorContext.fY(connectionProperty2));
 						if (flag)
 						{
-							request.YT("internalconfig#", propertyName + "=" + connectionProperty2);
+							request.AddEntry("internalconfig#", propertyName + "=" + connectionProperty2);
 						}
 						else
 						{
@@ -514,12 +514,12 @@ namespace GoogleSheets
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("RetryStatusCodes")));
 			if (flag)
 			{
-				request.YT("RetryStatusCodes", connection.GetConnectionProperty("RetryStatusCodes"));
+				request.AddEntry("RetryStatusCodes", connection.GetConnectionProperty("RetryStatusCodes"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("PlatformErrors")));
 			if (flag)
 			{
-				request.YT("PlatformErrors", connection.GetConnectionProperty("PlatformErrors"));
+				request.AddEntry("PlatformErrors", connection.GetConnectionProperty("PlatformErrors"));
 			}
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("customheaders")));
 			if (flag)
@@ -539,7 +539,7 @@ namespace GoogleSheets
 					flag = (num2 > 0 && array[i].Length > num2 + 1);
 					if (flag)
 					{
-						request.YT("header:name#", array[i].Substring(0, num2));
+						request.AddEntry("header:name#", array[i].Substring(0, num2));
 						// Only one space after the colon is dropped. For example, "Accept:
 						// text/plain" gives the name "Accept" and the value "text/plain", while
 						// "X:  a" keeps one leading space in the value.
@@ -548,7 +548,7 @@ namespace GoogleSheets
 						{
 							num2++;
 						}
-						request.YT("header:value#", array[i].Substring(num2 + 1));
+						request.AddEntry("header:value#", array[i].Substring(num2 + 1));
 					}
 					num = i;
 				}
@@ -556,7 +556,7 @@ namespace GoogleSheets
 			flag = (!ErrorContext.fY(connection.GetConnectionProperty("customurlparams")));
 			if (flag)
 			{
-				request.YT("customurlparams", connection.GetConnectionProperty("customurlparams"));
+				request.AddEntry("customurlparams", connection.GetConnectionProperty("customurlparams"));
 			}
 			TextBuilder builder = new TextBuilder();
 			// All secret property names are sent as one comma-separated list. If there are none,
@@ -573,7 +573,7 @@ namespace GoogleSheets
 				}
 				builder.bH(text);
 			}
-			request.YT("sensitiveurlparams", builder.ToString());
+			request.AddEntry("sensitiveurlparams", builder.ToString());
 		}
 		/// <summary>
 		/// Cookies are split on ';' and trimmed. Entries without '=' are skipped, and "a=" gives an
@@ -615,8 +615,8 @@ namespace GoogleSheets
 			}
 			else
 			{
-				request.YT("cookiename#", name);
-				request.YT("cookievalue#", value);
+				request.AddEntry("cookiename#", name);
+				request.AddEntry("cookievalue#", value);
 			}
 		}
 		/// <summary>
@@ -1447,10 +1447,10 @@ namespace GoogleSheets
 				flag = ErrorContext.YP(text, columnName);
 				if (!flag)
 				{
-					request.YT("elementmap:path#", pathPrefix + text);
-					request.YT("elementmap:name#", columnName);
-					request.YT("elementpath#", pathPrefix + text);
-					request.YT("elementname#", columnName);
+					request.AddEntry("elementmap:path#", pathPrefix + text);
+					request.AddEntry("elementmap:name#", columnName);
+					request.AddEntry("elementpath#", pathPrefix + text);
+					request.AddEntry("elementname#", columnName);
 				}
 			}
 		}
@@ -1791,7 +1791,7 @@ namespace GoogleSheets
 					string value = "NULL";
 					try
 					{
-						value = settings.Hr(text2);
+						value = settings.GetEntry(text2);
 					}
 					catch (ApiException)
 					{
@@ -2131,7 +2131,7 @@ namespace GoogleSheets
 			if (flag2)
 			{
 				Item request = ApiRequestFactory.K();
-				request.YT("connectionid", text);
+				request.AddEntry("connectionid", text);
 				context.Run(new ConnectionIdEvent(), request);
 			}
 		}
@@ -2198,7 +2198,7 @@ namespace GoogleSheets
 			{
 				ColumnInfo columnInfo = array[i];
 				string columnName = columnInfo.GetColumnName();
-				string text = input.Hr(columnName);
+				string text = input.GetEntry(columnName);
 				bool flag = ErrorContext.Ys(columnInfo.GetExtraInfo(extraInfoName), false) && !ErrorContext.fY(text);
 				if (flag)
 				{
@@ -2235,16 +2235,16 @@ namespace GoogleSheets
 			{
 				Item result = results.K(i);
 				Item row = context.NewItem();
-				row.YT("ErrorMessage", result.Hr("ErrorMessage"));
-				row.YT("ErrorStatusCode", result.Hr("ErrorStatusCode"));
-				row.YT("ErrorDescription", result.Hr("ErrorDescription"));
-				row.YT("Success", ErrorContext.fx(ErrorContext.Ys(result.Hr("Success"), false)));
+				row.AddEntry("ErrorMessage", result.GetEntry("ErrorMessage"));
+				row.AddEntry("ErrorStatusCode", result.GetEntry("ErrorStatusCode"));
+				row.AddEntry("ErrorDescription", result.GetEntry("ErrorDescription"));
+				row.AddEntry("Success", ErrorContext.fx(ErrorContext.Ys(result.GetEntry("Success"), false)));
 				ColumnInfo[] array = columns;
 				for (int j = 0; j < array.Length; j++)
 				{
 					ColumnInfo columnInfo = array[j];
 					string columnName = columnInfo.GetColumnName();
-					row.YT(columnName, ErrorContext.YI(result.Hr(columnName), ""));
+					row.AddEntry(columnName, ErrorContext.YI(result.GetEntry(columnName), ""));
 				}
 				try
 				{

@@ -18,16 +18,16 @@ namespace GoogleSheets.Tests {
 			}
 			schema.OnStart(context);
 			Dictionary<string, Item> result = new Dictionary<string, Item>();
-			foreach (Item column in context.GetRows()) result[column.Hr("ColumnName")] = column;
+			foreach (Item column in context.GetRows()) result[column.GetEntry("ColumnName")] = column;
 			return result;
 		}
 
 		private static Item Settings() {
 			Item settings = new Item();
-			settings.YT("header", "true");
-			settings.YT("transform:colcount", "4");
-			settings.YT("PrimaryKey", "id");
-			settings.YT("TableName", "Budget_Sheet1");
+			settings.AddEntry("header", "true");
+			settings.AddEntry("transform:colcount", "4");
+			settings.AddEntry("PrimaryKey", "id");
+			settings.AddEntry("TableName", "Budget_Sheet1");
 			return settings;
 		}
 
@@ -38,25 +38,25 @@ namespace GoogleSheets.Tests {
 			Dictionary<string, Item> columns = Columns(Settings(), rows);
 
 			Assert.Equal(new[] { "id", "first name", "age", "joined" }, new List<string>(columns.Keys).ToArray());
-			Assert.Equal("true", columns["id"].Hr("IsKey"));
-			Assert.Equal("1", columns["id"].Hr("Ordinal"));
-			Assert.Equal("string", columns["first name"].Hr("DataTypeName"));
-			Assert.Equal("integer", columns["age"].Hr("DataTypeName"));
-			Assert.Equal("date", columns["joined"].Hr("DataTypeName"));
-			Assert.Equal("Budget_Sheet1", columns["age"].Hr("TableName"));
+			Assert.Equal("true", columns["id"].GetEntry("IsKey"));
+			Assert.Equal("1", columns["id"].GetEntry("Ordinal"));
+			Assert.Equal("string", columns["first name"].GetEntry("DataTypeName"));
+			Assert.Equal("integer", columns["age"].GetEntry("DataTypeName"));
+			Assert.Equal("date", columns["joined"].GetEntry("DataTypeName"));
+			Assert.Equal("Budget_Sheet1", columns["age"].GetEntry("TableName"));
 		}
 
 		[Fact]
 		public void SimpleNamesAndNoTypeDetection() {
 			Item settings = Settings();
-			settings.YT("UseSimpleNames", "true");
-			settings.YT("TypeDetectionScheme", "None");
+			settings.AddEntry("UseSimpleNames", "true");
+			settings.AddEntry("TypeDetectionScheme", "None");
 			Item[] rows = ValuesRowsTests.Read(Settings(), ValuesRowsTests.ValuesRow("First Name", "Age"), ValuesRowsTests.ValuesRow("Bob", "31"));
 			Dictionary<string, Item> columns = Columns(settings, rows);
 
 			Assert.True(columns.ContainsKey("first_name"));
-			Assert.Equal("first name", columns["first_name"].Hr("other:internalname"));
-			Assert.Equal("string", columns["age"].Hr("DataTypeName"));
+			Assert.Equal("first name", columns["first_name"].GetEntry("other:internalname"));
+			Assert.Equal("string", columns["age"].GetEntry("DataTypeName"));
 		}
 	}
 }

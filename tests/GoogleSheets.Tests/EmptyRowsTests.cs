@@ -9,8 +9,8 @@ namespace GoogleSheets.Tests {
 	public class EmptyRowsTests {
 		private static int Pushed(bool showEmptyRows, params Item[] rows) {
 			Item settings = new Item();
-			settings.YT("transform:colcount", "2");
-			settings.YT("showEmptyRows", showEmptyRows ? "true" : "false");
+			settings.AddEntry("transform:colcount", "2");
+			settings.AddEntry("showEmptyRows", showEmptyRows ? "true" : "false");
 			RequestContext context = new RequestContext(settings);
 			ResultStep step = new ResultStep();
 			ColumnWriter columns = new ColumnWriter();
@@ -29,7 +29,7 @@ namespace GoogleSheets.Tests {
 		[Fact]
 		public void RowWithoutCellsIsKeptBack() {
 			Item empty = new Item();
-			empty.YT("values", null);
+			empty.AddEntry("values", null);
 			Assert.Equal(1, Pushed(false, ValuesRowsTests.ValuesRow("a", "b"), empty));
 			Assert.Equal(2, Pushed(true, ValuesRowsTests.ValuesRow("a", "b"), empty));
 		}

@@ -16,13 +16,13 @@ namespace GoogleSheets.Tests {
 		[Fact]
 		public void DuplicateHeaderNameSkipsANameAColumnAlreadyHas() {
 			Item settings = new Item();
-			settings.YT("header", "true");
-			settings.YT("transform:colcount", "4");
+			settings.AddEntry("header", "true");
+			settings.AddEntry("transform:colcount", "4");
 			Item[] rows = ValuesRowsTests.Read(settings, ValuesRowsTests.ValuesRow("Name", "Name1", "Name"), ValuesRowsTests.ValuesRow("Bob", "Robert", "Bobby"));
 
-			Assert.Equal("Bob", rows[1].Hr("name"));
-			Assert.Equal("Robert", rows[1].Hr("name1"));
-			Assert.Equal("Bobby", rows[1].Hr("name2"));
+			Assert.Equal("Bob", rows[1].GetEntry("name"));
+			Assert.Equal("Robert", rows[1].GetEntry("name1"));
+			Assert.Equal("Bobby", rows[1].GetEntry("name2"));
 		}
 
 		/// <summary>In COLUMNS orientation a sheet's records are its columns: LIMIT 2 reads the header column and two more, A to C, as ROWS reads rows 1 to 3.</summary>

@@ -17,7 +17,7 @@ namespace GoogleSheets.Tests {
 
 		private static SimpleDataHandler Feed(string json, int chunk, string[] repeatPaths, out RequestContext context) {
 			Item settings = new Item();
-			foreach (string path in repeatPaths) settings.YT("repeatelementxpath#", path);
+			foreach (string path in repeatPaths) settings.AddEntry("repeatelementxpath#", path);
 			ErrorContext.R(settings, new[] { "/json/error/message", "/json/error/status" }, new[] { "/json/error/code" }, new[] { "/json/error/code" }, new[] { "429" }, "EQUALS", null, null, "json");
 			context = new RequestContext(settings);
 			SimpleDataHandler writer = new SimpleDataHandler(context);
@@ -54,11 +54,11 @@ namespace GoogleSheets.Tests {
 			string json = "{\"files\": [{\"id\": \"a1\", \"name\": \"Budget\", \"owners\": {\"me\": true}}, {\"id\": \"b2\", \"size\": 10}], \"nextPageToken\": \"t\"}";
 			Item[] rows = Run(json, 1000, "/json/files/").GetRows();
 			Assert.Equal(2, rows.Length);
-			Assert.Equal("a1", rows[0].Hr("id"));
-			Assert.Equal("Budget", rows[0].Hr("name"));
-			Assert.Equal("true", rows[0].Hr("owners.me"));
-			Assert.Equal("10", rows[1].Hr("size"));
-			Assert.Null(rows[1].Hr("name"));
+			Assert.Equal("a1", rows[0].GetEntry("id"));
+			Assert.Equal("Budget", rows[0].GetEntry("name"));
+			Assert.Equal("true", rows[0].GetEntry("owners.me"));
+			Assert.Equal("10", rows[1].GetEntry("size"));
+			Assert.Null(rows[1].GetEntry("name"));
 		}
 
 		[Fact]
@@ -73,13 +73,13 @@ namespace GoogleSheets.Tests {
 		[Fact]
 		public void AggregateStreamGathersNestedValuesUnderTheirColumn() {
 			Item settings = new Item();
-			settings.YT("repeatelementxpath#", "/json/files");
-			settings.YT("elementpath#", "/json/files/id");
-			settings.YT("elementname#", "id");
-			settings.YT("aggregatepath#", "/json/files/tags");
-			settings.YT("aggregatename#", "tags");
-			settings.YT("aggregatepath#", "/json/files/owner");
-			settings.YT("aggregatename#", "owner");
+			settings.AddEntry("repeatelementxpath#", "/json/files");
+			settings.AddEntry("elementpath#", "/json/files/id");
+			settings.AddEntry("elementname#", "id");
+			settings.AddEntry("aggregatepath#", "/json/files/tags");
+			settings.AddEntry("aggregatename#", "tags");
+			settings.AddEntry("aggregatepath#", "/json/files/owner");
+			settings.AddEntry("aggregatename#", "owner");
 			ErrorContext.R(settings, new[] { "/json/error/message" }, new[] { "/json/error/code" }, new[] { "/json/error/code" }, new[] { "429" }, "EQUALS", null, null, "json");
 			RequestContext context = new RequestContext(settings);
 			AggregateDataHandler writer = new AggregateDataHandler(context);
@@ -93,9 +93,9 @@ namespace GoogleSheets.Tests {
 
 			Item[] rows = context.GetRows();
 			Assert.Equal(2, rows.Length);
-			Assert.Equal("1", rows[0].Hr("id"));
-			Assert.Equal("[\"a\",\"b\"]", rows[0].Hr("tags"));
-			Assert.Equal("{\"name\":\"x\"}", rows[0].Hr("owner"));
+			Assert.Equal("1", rows[0].GetEntry("id"));
+			Assert.Equal("[\"a\",\"b\"]", rows[0].GetEntry("tags"));
+			Assert.Equal("{\"name\":\"x\"}", rows[0].GetEntry("owner"));
 			Assert.Equal(new[] { "id" }, rows[1].HP());
 		}
 

@@ -20,8 +20,8 @@ namespace GoogleSheets.Tests {
 
 		private static RowIterator Start(RequestContext context, string count, bool fail) {
 			Item item = new Item();
-			item.YT("count", count);
-			if (fail) item.YT("fail", "true");
+			item.AddEntry("count", count);
+			if (fail) item.AddEntry("fail", "true");
 			RowIterator rows = context.RunAsIterator(new Numbers(), item);
 			rows.bV(5);
 			rows.ba(1);
@@ -36,8 +36,8 @@ namespace GoogleSheets.Tests {
 			while (rows.HV()) rows.bP(context);
 			Item[] read = context.GetRows();
 			Assert.Equal(4, read.Length);
-			Assert.Equal("1", read[0].Hr("n"));
-			Assert.Equal("4", read[3].Hr("n"));
+			Assert.Equal("1", read[0].GetEntry("n"));
+			Assert.Equal("4", read[3].GetEntry("n"));
 		}
 
 		[Fact]

@@ -17,10 +17,10 @@ namespace GoogleSheets.Tests {
 		private static string Posted(LocalSheetsServer server, IApiMethod action, params string[] inputs) {
 			Item settings = new Item();
 			ErrorContext.R(settings, new[] { "/json/error/message", "/json/error/status" }, new[] { "/json/error/code" }, new[] { "/json/error/code" }, new[] { "429" }, "EQUALS", null, null, "json");
-			settings.YT("ProxyServer", "127.0.0.1");
-			settings.YT("ProxyPort", server.Port.ToString());
-			settings.YT("SSLServerCert", server.Thumbprint);
-			for (int i = 0; i + 1 < inputs.Length; i += 2) settings.YT(inputs[i], inputs[i + 1]);
+			settings.AddEntry("ProxyServer", "127.0.0.1");
+			settings.AddEntry("ProxyPort", server.Port.ToString());
+			settings.AddEntry("SSLServerCert", server.Thumbprint);
+			for (int i = 0; i + 1 < inputs.Length; i += 2) settings.AddEntry(inputs[i], inputs[i + 1]);
 			action.Execute(new RequestContext(settings));
 			Assert.Equal("POST /v4/spreadsheets/" + Id + ":batchUpdate", Assert.Single(server.Requests));
 			return server.Bodies[0].Replace(" ", "");

@@ -10,7 +10,7 @@ namespace GoogleSheets.Tests {
 	public class ValuesRowsTests {
 		internal static Item ValuesRow(params string[] cells) {
 			Item row = new Item();
-			foreach (string cell in cells) row.YT("values#", cell);
+			foreach (string cell in cells) row.AddEntry("values#", cell);
 			return row;
 		}
 
@@ -30,36 +30,36 @@ namespace GoogleSheets.Tests {
 		[Fact]
 		public void HeaderRowNamesTheColumnsOfTheRowsAfterIt() {
 			Item settings = new Item();
-			settings.YT("header", "true");
-			settings.YT("NullValueMode", "ReadAsNull");
+			settings.AddEntry("header", "true");
+			settings.AddEntry("NullValueMode", "ReadAsNull");
 			// The column set of the sheet: Id and the three columns.
-			settings.YT("transform:colcount", "4");
+			settings.AddEntry("transform:colcount", "4");
 			Item[] rows = Read(settings, ValuesRow("Name", "Age", "Name"), ValuesRow("Bob", "31", "Robert"), ValuesRow("Ann"));
 
 			Item bob = rows[1];
-			Assert.Equal("2", bob.Hr("id"));
-			Assert.Equal("Bob", bob.Hr("name"));
-			Assert.Equal("31", bob.Hr("Age"));
-			Assert.Equal("Robert", bob.Hr("name1"));
+			Assert.Equal("2", bob.GetEntry("id"));
+			Assert.Equal("Bob", bob.GetEntry("name"));
+			Assert.Equal("31", bob.GetEntry("Age"));
+			Assert.Equal("Robert", bob.GetEntry("name1"));
 
 			// A short row is padded to the column count with nulls (NullValueMode ReadAsNull).
 			Item ann = rows[2];
-			Assert.Equal("3", ann.Hr("id"));
-			Assert.Equal("Ann", ann.Hr("name"));
-			Assert.Null(ann.Hr("age"));
+			Assert.Equal("3", ann.GetEntry("id"));
+			Assert.Equal("Ann", ann.GetEntry("name"));
+			Assert.Null(ann.GetEntry("age"));
 			Assert.Equal(new[] { "rows@next", "id", "name", "age", "name1" }, ann.HP());
 		}
 
 		[Fact]
 		public void EmptyCellsReadAsEmptyTextWhenAskedTo() {
 			Item settings = new Item();
-			settings.YT("header", "true");
-			settings.YT("NullValueMode", "ReadAsEmpty");
-			settings.YT("transform:colcount", "4");
+			settings.AddEntry("header", "true");
+			settings.AddEntry("NullValueMode", "ReadAsEmpty");
+			settings.AddEntry("transform:colcount", "4");
 			Item[] rows = Read(settings, ValuesRow("A", "B", "C"), ValuesRow("", "x"));
-			Assert.Equal("", rows[1].Hr("a"));
-			Assert.Equal("x", rows[1].Hr("b"));
-			Assert.Equal("", rows[1].Hr("c"));
+			Assert.Equal("", rows[1].GetEntry("a"));
+			Assert.Equal("x", rows[1].GetEntry("b"));
+			Assert.Equal("", rows[1].GetEntry("c"));
 		}
 	}
 }

@@ -13,10 +13,10 @@ namespace GoogleSheets {
 				int count = from.HG(name);
 				ObjectList list = from.HY()[(int)from.Ha().O(name)] as ObjectList;
 				if (list == null) {
-					to.YT(name, from.Hr(name));
+					to.AddEntry(name, from.GetEntry(name));
 					continue;
 				}
-				for (int i = 0; i < count; i++) to.YT(name + "#", from.Yk(name, i));
+				for (int i = 0; i < count; i++) to.AddEntry(name + "#", from.Yk(name, i));
 			}
 		}
 

@@ -82,7 +82,7 @@ namespace GoogleSheets {
 		private void Row(XmlElement entry, string path) {
 			Item row = context.GetOutputItem();
 			Values(row, entry, path, entry.Name);
-			foreach (XmlNode child in entry.ChildNodes) if (child is XmlElement) row.YT("xml:repeatelementorder#", child.Name);
+			foreach (XmlNode child in entry.ChildNodes) if (child is XmlElement) row.AddEntry("xml:repeatelementorder#", child.Name);
 			Descendants(row, entry, path);
 			rows++;
 			if (listener != null) listener.ProcessCellEntry(context);
@@ -101,11 +101,11 @@ namespace GoogleSheets {
 
 		private void Values(Item row, XmlElement element, string path, string name) {
 			if (!element.HasChildNodes || element.FirstChild is XmlText || element.FirstChild is XmlCDataSection) {
-				if (element.ChildNodes.Count <= 1) row.YT(Name(path, name), element.InnerText);
+				if (element.ChildNodes.Count <= 1) row.AddEntry(Name(path, name), element.InnerText);
 			}
 			foreach (XmlAttribute attribute in element.Attributes) {
 				if (attribute.Prefix == "xmlns" || attribute.Name == "xmlns") continue;
-				row.YT(Name(path + "@" + attribute.Name, name + "@" + attribute.Name), attribute.Value);
+				row.AddEntry(Name(path + "@" + attribute.Name, name + "@" + attribute.Name), attribute.Value);
 			}
 		}
 

@@ -17,7 +17,7 @@ namespace GoogleSheets {
 
 		/// <summary>Takes the URL of a request's settings item ("url").</summary>
 		public HttpClientSettings(Item settings) {
-			if (settings != null && !ErrorContext.fY(settings.Hr("url"))) age = settings.Hr("url");
+			if (settings != null && !ErrorContext.fY(settings.GetEntry("url"))) age = settings.GetEntry("url");
 		}
 
 		public void bJ(string url) { age = url ?? ""; }

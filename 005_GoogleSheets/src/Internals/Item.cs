@@ -8,7 +8,7 @@ namespace GoogleSheets {
 	/// <summary>
 	/// One item of the operations: a request's settings, a response row or an output row. It holds
 	/// its values in order (HY) and a map of names to their positions (Ha); names match without
-	/// regard to case. A value may be a list: YT with a name ending in '#' appends to the list of
+	/// regard to case. A value may be a list: AddEntry with a name ending in '#' appends to the list of
 	/// that name, HG counts a name's values and Yk reads one of them. HZ and bc replace the name map
 	/// and the values, so a row can be renamed or refilled as a whole.
 	/// </summary>
@@ -47,7 +47,7 @@ namespace GoogleSheets {
 		public void Hl() { values.Clear(); names.Clear(); }
 
 		/// <summary>The value of a name as text (the first one of a list); null when it is absent.</summary>
-		public string Hr(string name) {
+		public string GetEntry(string name) {
 			object value = ValueOf(name);
 			ObjectList list = value as ObjectList;
 			if (list != null) value = list.Count > 0 ? list[0] : null;
@@ -55,7 +55,7 @@ namespace GoogleSheets {
 		}
 
 		/// <summary>The value at a position as text (the first one of a list); null past the end.</summary>
-		public string Hr(int index) {
+		public string GetEntry(int index) {
 			object value = index >= 0 && index < values.Count ? values[index] : null;
 			ObjectList list = value as ObjectList;
 			if (list != null) value = list.Count > 0 ? list[0] : null;
@@ -63,7 +63,7 @@ namespace GoogleSheets {
 		}
 
 		/// <summary>Sets the value of a name; "name#" appends the value to the list of that name.</summary>
-		public void YT(string name, string value) {
+		public void AddEntry(string name, string value) {
 			if (name != null && name.EndsWith("#")) {
 				string baseName = name.Substring(0, name.Length - 1);
 				int at = PositionOf(baseName);
@@ -86,7 +86,7 @@ namespace GoogleSheets {
 		}
 
 		/// <summary>Adds a value to the list of a name.</summary>
-		public void YQ(string name, string value) { YT(name + "#", value); }
+		public void YQ(string name, string value) { AddEntry(name + "#", value); }
 
 		/// <summary>Sets the value at a place of the list of a name, the list growing as far as that place.</summary>
 		public void xb(string name, string value, int index) {
@@ -182,10 +182,6 @@ namespace GoogleSheets {
 			if (newValues != null) copy.AddRange(newValues);
 			values = copy;
 		}
-
-		/// <summary>A value by name (null when absent), and setting one: the named forms of Hr and YT.</summary>
-		public string GetEntry(string name) { return Hr(name); }
-		public void AddEntry(string name, string value) { YT(name, value); }
 
 		/// <summary>The value of a name as it is held (text, or a list of values).</summary>
 		internal object GetRaw(string name) { return ValueOf(name); }

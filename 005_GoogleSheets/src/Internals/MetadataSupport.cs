@@ -237,7 +237,7 @@ namespace GoogleSheets {
 				if (place >= 0 && place < names.Length) names[place] = (string)e.Key;
 			}
 			for (int i = 0; i < names.Length; i++)
-				if (names[i] != null) YT(name.Prefix + names[i], name.Definition.Values[i] == null ? null : Convert.ToString(name.Definition.Values[i], System.Globalization.CultureInfo.InvariantCulture));
+				if (names[i] != null) AddEntry(name.Prefix + names[i], name.Definition.Values[i] == null ? null : Convert.ToString(name.Definition.Values[i], System.Globalization.CultureInfo.InvariantCulture));
 		}
 	}
 

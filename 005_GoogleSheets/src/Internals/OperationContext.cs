@@ -44,7 +44,7 @@ namespace GoogleSheets {
 			dbf = context.GetInputItem();
 			u = context.GetObject("connection") as ConnectionHandle;
 			l = context.GetObject("query") as SqlParser;
-			M = l != null && l.GetStatement() != null ? l.GetStatement().GetTableName() : dbf.Hr("table");
+			M = l != null && l.GetStatement() != null ? l.GetStatement().GetTableName() : dbf.GetEntry("table");
 			s = new RequestSettings();
 			InitializeHandlers();
 			if (d != null) d.SetTableName(M);
@@ -75,19 +75,19 @@ namespace GoogleSheets {
 		/// <summary>Writes the URL, method and read paths of the settings into the request item, as the HTTP step reads them.</summary>
 		internal static void WriteSettings(Item request, RequestSettings settings) {
 			if (settings == null) return;
-			if (!ErrorContext.fY(settings.GetUrl())) request.YT("url", settings.GetUrl());
-			if (!ErrorContext.fY(settings.GetRequestType())) request.YT("requesttype", settings.GetRequestType());
+			if (!ErrorContext.fY(settings.GetUrl())) request.AddEntry("url", settings.GetUrl());
+			if (!ErrorContext.fY(settings.GetRequestType())) request.AddEntry("requesttype", settings.GetRequestType());
 			if (request.HG("repeatelementxpath") == 0)
-				foreach (string path in settings.GetRepeatElements()) request.YT("repeatelementxpath#", path);
+				foreach (string path in settings.GetRepeatElements()) request.AddEntry("repeatelementxpath#", path);
 			if (request.HG("aggregatepath") == 0)
 				foreach (System.Collections.Generic.KeyValuePair<string, string> path in settings.GetAggregatePaths()) {
-					request.YT("aggregatepath#", path.Key);
-					request.YT("aggregatename#", path.Value);
+					request.AddEntry("aggregatepath#", path.Key);
+					request.AddEntry("aggregatename#", path.Value);
 				}
 			if (request.HG("delimitedname") == 0)
 				foreach (System.Collections.Generic.KeyValuePair<string, string> path in settings.GetDelimitedPaths()) {
-					request.YT("delimitedname#", path.Key);
-					request.YT("delimitedpath#", path.Value);
+					request.AddEntry("delimitedname#", path.Key);
+					request.AddEntry("delimitedpath#", path.Value);
 				}
 		}
 
@@ -196,7 +196,7 @@ namespace GoogleSheets {
 			Item request = context.NewItem();
 			ConnectionHelpers.CopyParameters(context.GetInputItem(), request);
 			PrepareRequest(request);
-			string name = request.Hr("Operation");
+			string name = request.GetEntry("Operation");
 			IApiMethod operation = Resolve(name, request);
 			if (operation == null)
 				throw new ApiException("500", "The operation [" + name + "] is not supported.");
@@ -212,7 +212,7 @@ namespace GoogleSheets {
 			switch (name.ToLowerInvariant()) {
 				case "googleauthgetoauthauthorizationurl": return new OAuthUrlHandler();
 				case "googleauthgetoauthaccesstoken":
-					return ErrorContext.fY(request.Hr("code")) && !ErrorContext.fY(request.Hr("refreshToken")) ? (IApiMethod)new TokenRefreshHandler() : new OAuthConnectHandler();
+					return ErrorContext.fY(request.GetEntry("code")) && !ErrorContext.fY(request.GetEntry("refreshToken")) ? (IApiMethod)new TokenRefreshHandler() : new OAuthConnectHandler();
 				case "googlesheetaddsheet": return new AddSheetAction();
 				case "googlesheetdeletesheet": return new DeleteSheetAction();
 				case "googlesheetcopysheet": return new CopySheetAction();
@@ -220,13 +220,13 @@ namespace GoogleSheets {
 				case "googlesheetformatrange": return new FormatRangeAction();
 				case "googledrivecreatespreadsheet": return new CreateSpreadsheetOperation();
 				case "googledrivedeletespreadsheet":
-					request.YT("Id", request.Hr("SpreadsheetId"));
+					request.AddEntry("Id", request.GetEntry("SpreadsheetId"));
 					return new DeleteResourceOperation();
 				case "googledrivedownloadfile": return new DownloadFileOperation();
 				case "googledriveuploadfile": return new UploadFileOperation();
 				case "googledriveupdateresource": return new UpdateResourceOperation();
 				case "googledrivelistspreadsheets":
-					request.YT("Query", "mimeType='application/vnd.google-apps.spreadsheet'");
+					request.AddEntry("Query", "mimeType='application/vnd.google-apps.spreadsheet'");
 					return new ListResourcesOperation();
 			}
 			return null;
@@ -261,21 +261,21 @@ namespace GoogleSheets {
 			System.Collections.Generic.List<Item> rows = new System.Collections.Generic.List<Item>();
 			foreach (System.Text.RegularExpressions.Match element in Element.Matches(script ?? "")) {
 				Item row = new Item();
-				row.YT("info:type", element.Groups[1].Value == "attr" ? "data" : "input");
+				row.AddEntry("info:type", element.Groups[1].Value == "attr" ? "data" : "input");
 				foreach (System.Text.RegularExpressions.Match pair in Pair.Matches(element.Groups[2].Value)) {
 					string name = pair.Groups[1].Value;
 					string value = System.Net.WebUtility.HtmlDecode(pair.Groups[2].Success ? pair.Groups[2].Value : pair.Groups[3].Value);
 					switch (name.ToLowerInvariant()) {
-						case "name": row.YT("info:name", value); break;
-						case "xs:type": row.YT("info:datatype", value); break;
-						case "desc": row.YT("info:description", value); break;
-						case "key": row.YT("info:iskey", value); break;
-						case "readonly": row.YT("info:isreadonly", value); break;
-						case "columnsize": row.YT("info:columnsize", value); break;
-						case "required": row.YT("info:required", value); break;
-						case "references": row.YT("info:references", value); break;
-						case "values": row.YT("info:values", value); break;
-						default: row.YT(name, value); break;
+						case "name": row.AddEntry("info:name", value); break;
+						case "xs:type": row.AddEntry("info:datatype", value); break;
+						case "desc": row.AddEntry("info:description", value); break;
+						case "key": row.AddEntry("info:iskey", value); break;
+						case "readonly": row.AddEntry("info:isreadonly", value); break;
+						case "columnsize": row.AddEntry("info:columnsize", value); break;
+						case "required": row.AddEntry("info:required", value); break;
+						case "references": row.AddEntry("info:references", value); break;
+						case "values": row.AddEntry("info:values", value); break;
+						default: row.AddEntry(name, value); break;
 					}
 				}
 				rows.Add(row);
@@ -316,12 +316,12 @@ namespace GoogleSheets {
 					if (column.GetValueExpr() == null) continue;
 					ComparisonOperand operand = new ComparisonOperand();
 					SqlApiHelpers.ApplyValueFilter((SqlValueExpression)column.GetValueExpr(), operand);
-					row.YT(column.GetColumnName(), operand.i);
+					row.AddEntry(column.GetColumnName(), operand.i);
 				}
 			} finally {
 				columns.Dispose();
 			}
-			row.YT(keyName, keyValue);
+			row.AddEntry(keyName, keyValue);
 			return new Item[] { row };
 		}
 	}

@@ -26,7 +26,7 @@ namespace GoogleSheets {
 		public void AddRow(string[] entries, int flags) {
 			if (complete) throw new InvalidOperationException("The property set is complete.");
 			Item row = new Item();
-			for (int i = 0; i < Columns.Length; i++) row.YT(Columns[i], i < entries.Length ? entries[i] : null);
+			for (int i = 0; i < Columns.Length; i++) row.AddEntry(Columns[i], i < entries.Length ? entries[i] : null);
 			rows.Add(row);
 		}
 

@@ -26,11 +26,11 @@ namespace GoogleSheets {
 			this.listener = listener;
 		}
 
-		public string GetInput(string name) { return input.Hr(name); }
+		public string GetInput(string name) { return input.GetEntry(name); }
 		public string GetInput(string name, int index) { return input.Yk(name, index); }
 		/// <summary>How many values an input has.</summary>
 		public int GetInputCount(string name) { return input.HG(name); }
-		public void AddOutput(string name, string value) { current.YT(name, value); }
+		public void AddOutput(string name, string value) { current.AddEntry(name, value); }
 		public Item GetInputItem() { return input; }
 		public Item GetOutputItem() { return current; }
 		public Item NewItem() { return new Item(); }

@@ -205,16 +205,16 @@ namespace GoogleSheets {
 		/// response format named last.
 		/// </summary>
 		public static void R(Item settings, string[] messagePaths, string[] codePaths, string[] statusPaths, string[] retryValues, string match, string maxRetries, string waitTime, string format) {
-			foreach (string path in messagePaths ?? new string[0]) settings.YT("errormessagepath#", path);
-			foreach (string path in codePaths ?? new string[0]) settings.YT("errorcodepath#", path);
+			foreach (string path in messagePaths ?? new string[0]) settings.AddEntry("errormessagepath#", path);
+			foreach (string path in codePaths ?? new string[0]) settings.AddEntry("errorcodepath#", path);
 			if (retryValues != null && statusPaths != null && statusPaths.Length > 0) {
 				for (int i = 0; i < retryValues.Length; i++) {
-					settings.YT("errorretrypath#", statusPaths[i < statusPaths.Length ? i : statusPaths.Length - 1]);
-					settings.YT("errorretryvalue#", retryValues[i]);
-					if (!fY(maxRetries)) settings.YT("errormaxreqretries#", maxRetries);
-					if (!fY(waitTime)) settings.YT("errorretrywaittime#", waitTime);
+					settings.AddEntry("errorretrypath#", statusPaths[i < statusPaths.Length ? i : statusPaths.Length - 1]);
+					settings.AddEntry("errorretryvalue#", retryValues[i]);
+					if (!fY(maxRetries)) settings.AddEntry("errormaxreqretries#", maxRetries);
+					if (!fY(waitTime)) settings.AddEntry("errorretrywaittime#", waitTime);
 				}
-				if (!fY(match)) settings.YT("retrymatch", match);
+				if (!fY(match)) settings.AddEntry("retrymatch", match);
 			}
 		}
 
