@@ -64,7 +64,7 @@ namespace GoogleSheets
 			length = xpath.CountPaths(nodePath);
 			for(i=1; i<=length; i++)
 			{
-				// Each set of values is attached to entry i before aG closes that row, so all six
+				// Each set of values is attached to entry i before Log closes that row, so all six
 				// outputs must be set ahead of it.
 				l.AddOutput("aclid", xpath.GetValue(nodePath + "[" + i + "]" + "/link[@rel='edit']", "href"));
 				l.AddOutput("updated", xpath.GetValue(nodePath + "[" + i + "]" + "/updated", null));

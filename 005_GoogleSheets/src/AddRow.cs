@@ -32,7 +32,7 @@ throw ApiErrorFactory.Create("AddRowException", "The specified spreadsheet or wo
 
 ObjectMap values = new ObjectMap();
 
-string[] mapNames = context.GetInputItem().HM("map:*");
+string[] mapNames = context.GetInputItem().GetNamesLike("map:*");
 bool allEmpty = true;
 for(int index = 0;index<mapNames.Length;index++) {
 

@@ -112,7 +112,7 @@ namespace GoogleSheets {
 
       public void OnResponse(Item oDResultOfFirstNode) {
          // Clears whatever output the call produced, so only the Success flag is returned.
-         OlEobj_caller.GetOutputItem().HJ("*");
+         OlEobj_caller.GetOutputItem().Remove("*");
          OlEobj_caller.AddOutput("Success", "true");
          OlEobj_caller.PushOutput();
       }

@@ -14,7 +14,7 @@ namespace GoogleSheets
 				int num = 0;
 				while (num < this.pendingRows.m())
 				{
-					this.context.GetOutputItem().bc(this.pendingRows.K(num));
+					this.context.GetOutputItem().SetValues(this.pendingRows.K(num));
 					this.context.PushOutput();
 					num++;
 				}
@@ -67,8 +67,8 @@ namespace GoogleSheets
 							this.columnMap.p(this.currentRow.K(num), num);
 							num++;
 						}
-						this.context.GetOutputItem().He(true);
-						this.context.GetOutputItem().HZ(this.columnMap);
+						this.context.GetOutputItem().SetIndexed(true);
+						this.context.GetOutputItem().SetNameMap(this.columnMap);
 						this.headerRead = true;
 					}
 					else if (this.currentRow.m() > 0 || this.keepEmptyRows)

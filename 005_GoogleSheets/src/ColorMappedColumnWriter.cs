@@ -16,7 +16,7 @@ namespace GoogleSheets
         protected internal override void AppendCells(Item row, ObjectList cells) {
             Int32 counter = 0;
             string path, formattedValue;
-            string[] values = ErrorContext.aw(row.HM("values.*.formattedValue"));
+            string[] values = ErrorContext.aw(row.GetNamesLike("values.*.formattedValue"));
             for (int x = 0; x < values.Length; x++) {
                 path = values[x];
                 cells.Add(ErrorContext.YI(row.GetEntry(path), emptyValue));
@@ -29,7 +29,7 @@ namespace GoogleSheets
             }
             // Sets the row cells itself and also advances rowIndex, on top of what ProcessRow
             // does.
-            row.bc(cells);
+            row.SetValues(cells);
             rowIndex++;
         }
         /// <summary>

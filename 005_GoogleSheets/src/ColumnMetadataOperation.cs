@@ -87,7 +87,7 @@ namespace GoogleSheets {
 			column.Value=ErrorContext.YI(row.GetEntry("info:references"),"");
 			column.Alias=ErrorContext.YI(row.GetEntry("info:values"),"");
 			column.IsRequired=ErrorContext.YP(row.GetEntry("info:type"),"input");
-			string[] extraKeys=row.HM("other:*");
+			string[] extraKeys=row.GetNamesLike("other:*");
 			for(int index=0;index<extraKeys.Length;index+=1) {
 				string key=extraKeys[index];
 				column.SetExtra(key,row.GetEntry(key));

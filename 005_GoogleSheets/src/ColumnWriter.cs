@@ -34,13 +34,13 @@ namespace GoogleSheets
                     cells.Add(emptyValue);
                 }
             }
-            row.bc(cells);
+            row.SetValues(cells);
         }
 
         protected internal virtual void AppendCells(Item row, ObjectList cells) {
             // The first field is either one string or a list of strings; empty strings become
             // emptyValue.
-            Object value = row.HY()[0];
+            Object value = row.GetValues()[0];
             if (value != null) {
                 if (value is string) {
                     string text = (string)value;

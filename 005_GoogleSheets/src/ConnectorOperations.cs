@@ -57,22 +57,22 @@ namespace GoogleSheets {
 			bool missing = ErrorContext.fY(record.GetEntry("authtoken"));
 			if (!missing) {
 				record.AddEntry("OAuthAccessToken", record.GetEntry("authtoken"));
-				record.HJ("ggl:authtoken");
+				record.Remove("ggl:authtoken");
 			}
 			missing = ErrorContext.fY(record.GetEntry("refresh_token"));
 			if (!missing) {
 				record.AddEntry("OAuthRefreshToken", record.GetEntry("refresh_token"));
-				record.HJ("ggl:refresh_token");
+				record.Remove("ggl:refresh_token");
 			}
 			missing = ErrorContext.fY(record.GetEntry("expires_in"));
 			if (!missing) {
 				record.AddEntry("ExpiresIn", record.GetEntry("expires_in"));
-				record.HJ("ggl:expires_in");
+				record.Remove("ggl:expires_in");
 			}
 			missing = ErrorContext.fY(record.GetEntry("url"));
 			if (!missing) {
 				record.AddEntry("URL", record.GetEntry("url"));
-				record.HJ("ggl:url");
+				record.Remove("ggl:url");
 			}
 		}
 
@@ -269,7 +269,7 @@ namespace GoogleSheets {
 				Item parameters = ApiRequestFactory.K();
 				ConnectionHelpers.CopyParameters(row, parameters);
 				SheetsConnection.RecordErrors(parameters, this.updateRows);
-				string[] columns = ErrorContext.aw(row.HP());
+				string[] columns = ErrorContext.aw(row.GetNames());
 				foreach (string column in columns) {
 					if (!ErrorContext.YP(column, "Id")) {
 						string cell = (ErrorContext.YP(orientation, "ROWS") ? (A1Range.ToColumnLetters(this.GetColumnOrdinal(column) - 1) + row.GetEntry("id")) :

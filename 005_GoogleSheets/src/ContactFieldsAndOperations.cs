@@ -401,7 +401,7 @@ namespace GoogleSheets {
             // loop, unlike the per-index type checks above.
             if (userDefinedCount != context.GetInputCount("userdefinedvalue")) { throw ApiErrorFactory.Create("Contact Create", "The UserDefinedName count must equal the UserDefinedValue count."); }
             for (int i = 0; i < userDefinedCount; i++) {
-                // These are read with a zero-based index passed to aS, not with a "name#n" key
+                // These are read with a zero-based index passed to GetInput, not with a "name#n" key
                 // built by Concat.
                 string name = context.GetInput("userdefinedname", i);
                 string value = context.GetInput("userdefinedvalue", i);

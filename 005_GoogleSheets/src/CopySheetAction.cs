@@ -48,7 +48,7 @@ namespace GoogleSheets {
 
 
             // Set the values to return
-            tempXojC.He(true);
+            tempXojC.SetIndexed(true);
             string newSheetId = nodes[0].GetEntry("sheetid");
             // An empty new id is reported as Success=false rather than raised as an error.
             if (!ErrorContext.fY(newSheetId)) {

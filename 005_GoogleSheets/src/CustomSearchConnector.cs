@@ -41,12 +41,12 @@ namespace GoogleSheets
 			Item row = context.GetOutputItem();
 			// After an error page, a "message" field in the row is rethrown as a 500 with that
 			// message. Without a message, a generic 500 is thrown instead.
-			bool flag = !ClosedMetadataError || ErrorContext.fY(row.Yk("message", 0));
+			bool flag = !ClosedMetadataError || ErrorContext.fY(row.GetEntry("message", 0));
 			if (!flag)
 			{
-				throw new ApiException("500", context.GetOutputItem().Yk("message", 0));
+				throw new ApiException("500", context.GetOutputItem().GetEntry("message", 0));
 			}
-			flag = !ClosedMetadataError || !ErrorContext.fY(row.Yk("message", 0));
+			flag = !ClosedMetadataError || !ErrorContext.fY(row.GetEntry("message", 0));
 			if (!flag)
 			{
 				throw new ApiException("500", "An Unspecified error has occured.");
@@ -69,7 +69,7 @@ namespace GoogleSheets
 				requestUrl = SetQueryParam(requestUrl, "start", Convert.ToString(resultsSoFar + pageCount));
 				// No next link is offered when totalResults is missing, when every result has been
 				// reached, or when the next start would be 100 or more.
-				flag = ErrorContext.fY(context.GetOutputItem().Yk("totalResults", 0)) || (pageCount + resultsSoFar) >= Int64.Parse(context.GetOutputItem().Yk("totalResults", 0)) || !((pageCount + resultsSoFar) < 100);
+				flag = ErrorContext.fY(context.GetOutputItem().GetEntry("totalResults", 0)) || (pageCount + resultsSoFar) >= Int64.Parse(context.GetOutputItem().GetEntry("totalResults", 0)) || !((pageCount + resultsSoFar) < 100);
 				if (!flag)
 				{
 					// The next link carries the URL and the new offset joined by "|".

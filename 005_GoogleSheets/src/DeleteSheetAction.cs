@@ -54,7 +54,7 @@ namespace GoogleSheets {
       /// Clears the returned data and reports only Success=true.
       /// </summary>
       public void OnResponse(Item oDResultOfFirstNode) {
-            OlE_caller.GetOutputItem().HJ("*");
+            OlE_caller.GetOutputItem().Remove("*");
             OlE_caller.AddOutput("Success", "true");
             OlE_caller.PushOutput();
          }

@@ -130,7 +130,7 @@ namespace GoogleSheets {
 
       // Set user-defined internal configs, if any were specified
       if(Config.GetInputCount("internalconfig") > 0) {
-        int configCount = Config.GetInputItem().HG("internalconfig");
+        int configCount = Config.GetInputItem().GetValueCount("internalconfig");
         for(int confx = 0; confx < configCount; confx++) {
           Connection.AT(Config.GetInput("internalconfig", confx));
         }

@@ -21,7 +21,7 @@ namespace GoogleSheets
 		public override void OnRow(Item a)
 		{
 			// Each row overwrites the flag, so it reflects only the latest row.
-			this.hasEmptyRows = a.HP().Length == 0;
+			this.hasEmptyRows = a.GetNames().Length == 0;
 		}
 
 		public override void ProcessRow(Item a)

@@ -131,39 +131,39 @@ namespace GoogleSheets
     private void ParseSettings(IRequestContext context)
     {
       Item settings = context.GetInputItem();
-      if (0 < settings.HG("errormessagepath")) {
+      if (0 < settings.GetValueCount("errormessagepath")) {
 		  this.MessagePaths = new GrowableList<string>();
-		for (int i = 0; i < settings.HG("errormessagepath"); i++) {
-			string path = settings.Yk("errormessagepath", i);
+		for (int i = 0; i < settings.GetValueCount("errormessagepath"); i++) {
+			string path = settings.GetEntry("errormessagepath", i);
 			this.MessagePaths.Add(path);
 		}
 
       }
-      if (0 < settings.HG("errorcodepath")) {
+      if (0 < settings.GetValueCount("errorcodepath")) {
 		  this.CodePaths = new GrowableList<string>();
-		for (int i = 0; i < settings.HG("errorcodepath"); i++) {
-			this.CodePaths.Add(settings.Yk("errorcodepath", i));
+		for (int i = 0; i < settings.GetValueCount("errorcodepath"); i++) {
+			this.CodePaths.Add(settings.GetEntry("errorcodepath", i));
 		}
       }
       if (0 < this.MessagePaths.m() && 0 < this.CodePaths.m() || 0 < this.MessagePaths.m()) {
 		commonPath = ErrorResponseParser.GetCommonPrefix(null, this.MessagePaths);
 		commonPath = ErrorResponseParser.GetCommonPrefix(commonPath, this.CodePaths);
       }
-      if (0 < settings.HG("errorretrypath") && settings.HG("errorretrypath") == settings.HG("errorretryvalue")) {
+      if (0 < settings.GetValueCount("errorretrypath") && settings.GetValueCount("errorretrypath") == settings.GetValueCount("errorretryvalue")) {
 		  string match = "EQUALS";
 		  if (!ErrorContext.fY(settings.GetEntry("retrymatch")) && ErrorContext.YP(settings.GetEntry("retrymatch"), "CONTAINS")) {
 			  match = "CONTAINS";
 		  }
 		  this.RetryRules = new GrowableList<NotFoundError>();
 		  this.RetryPaths = new GrowableList<string>();
-		for (int i = 0; i < settings.HG("errorretrypath"); i++) {
+		for (int i = 0; i < settings.GetValueCount("errorretrypath"); i++) {
 			NotFoundError rule = new NotFoundError("");
-			rule.u(settings.Yk("errorretrypath", i));
-			rule.y(settings.Yk("errorretryvalue", i));
-			if (settings.HG("errormaxreqretries") > i) {
+			rule.u(settings.GetEntry("errorretrypath", i));
+			rule.y(settings.GetEntry("errorretryvalue", i));
+			if (settings.GetValueCount("errormaxreqretries") > i) {
 				rule.s(ErrorContext.YD(settings.GetEntry("errormaxreqretries"), -1));
 			}
-			if (settings.HG("errorretrywaittime") > i) {
+			if (settings.GetValueCount("errorretrywaittime") > i) {
 				rule.F(ErrorContext.YD(settings.GetEntry("errorretrywaittime"), -1));
 			}
 			rule.B(match);

@@ -105,7 +105,7 @@ namespace GoogleSheets {
       
 
       public void OnResponse(Item oDResultOfFirstNode) {
-            this.olEContext.GetOutputItem().HJ("*");
+            this.olEContext.GetOutputItem().Remove("*");
             this.olEContext.AddOutput("Success", "true");
             this.olEContext.PushOutput();
          }

@@ -47,7 +47,7 @@ namespace GoogleSheets
 				// Ordinal 0 is kept for the paging marker, so data columns start at 1.
 				columnMap.p("rows@next", count++);
 
-                foreach (object obj in a.HY())
+                foreach (object obj in a.GetValues())
                 {
                     object column = obj;
 
@@ -83,15 +83,15 @@ namespace GoogleSheets
 			}
 
 			// Rows wider than the header get generated names only when hasIndexedColumns is set.
-			if (columnMap.A() < a.HY().Count && hasIndexedColumns)
+			if (columnMap.A() < a.GetValues().Count && hasIndexedColumns)
 			{
-				for (int nIndex = columnMap.A(); nIndex < a.HY().Count; nIndex++)
+				for (int nIndex = columnMap.A(); nIndex < a.GetValues().Count; nIndex++)
 				{
 					this.AddColumn(this.GetColumnName(nIndex), nIndex);
 				}
 			}
 
-			a.HZ(columnMap);
+			a.SetNameMap(columnMap);
 		}
 
 		protected internal virtual string GetColumnName(int a)
@@ -170,7 +170,7 @@ namespace GoogleSheets
 					a_.Add("a");
 				}
 
-				a.GetOutputItem().bc(a_);
+				a.GetOutputItem().SetValues(a_);
 			}
 		}
 	}

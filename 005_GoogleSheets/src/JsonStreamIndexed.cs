@@ -276,9 +276,9 @@ namespace GoogleSheets
             {
                 base.m();
                 Item e = this.h.GetOutputItem();
-                e.He(true);
-                e.bc(base.o.F());
-                e.HZ(base.o.u());
+                e.SetIndexed(true);
+                e.SetValues(base.o.F());
+                e.SetNameMap(base.o.u());
                 // In mode 2 with a row key prefix, a row is sent only if it has a non-empty value
                 // at the row id column; any other mode or an empty prefix always sends.
                 if(ArrayMode != 2 || ErrorContext.fY(rowKeyPrefix) || (rowIdIndex >= 0 && !ErrorContext.fY(e.GetEntry(rowIdIndex))))

@@ -24,7 +24,7 @@ namespace GoogleSheets {
         }
         public override void ProcessRow(Item mWBRow) {
             if (isFirstRow) {
-                ArrayList arr = mWBRow.HY();
+                ArrayList arr = mWBRow.GetValues();
                 arr[0] = primaryKeyIdentifier;
                 // Removing position 1 shifts the later items left by one, which the x - 1 below
                 // relies on.

@@ -30,16 +30,16 @@ namespace GoogleSheets
                 values.p("rows@next", counter++);
                 WriteColumnNames(ojDXRow, counter);
             }
-            if (values.A() < ojDXRow.HY().Count) {
-                for (counter = values.A(); counter < ojDXRow.HY().Count; counter++) {
+            if (values.A() < ojDXRow.GetValues().Count) {
+                for (counter = values.A(); counter < ojDXRow.GetValues().Count; counter++) {
                     // Position 2 becomes the first data column, hence counter - 1.
                     values.p(GetColumnName(isColumnOrientation, counter - 1), counter);
                 }
             }
-            ojDXRow.HZ(values);
+            ojDXRow.SetNameMap(values);
         }
         protected internal virtual void WriteColumnNames(Item row, Int32 index) {
-            for (int counter = 2; counter < row.HY().Count; counter++) {
+            for (int counter = 2; counter < row.GetValues().Count; counter++) {
                 values.p(GetColumnName(isColumnOrientation, counter - 1), counter);
             }
         }

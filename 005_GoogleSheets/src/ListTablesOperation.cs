@@ -43,7 +43,7 @@ namespace GoogleSheets {
 			// UseSimpleNames defaults to false when the property is unset or unparsable.
 			bool useSimpleNames = ErrorContext.Ys(u.GetConnectionProperty("UseSimpleNames"), false);
 			KeyIndexMap<string, TableDefinition> definedTables = ParseDefinedTables();
-			dbf.HJ("NextPageToken");
+			dbf.Remove("NextPageToken");
 			dbf.AddEntry("requesttype", "GET");
 			// With ShowTrashedFiles on, the query starts with the mimeType clause alone; otherwise
 			// the trashed filter is prefixed to it.
@@ -253,7 +253,7 @@ namespace GoogleSheets {
 			dbf.AddEntry("query", BuildNameQuery(names, dbf));
 			dbf.AddEntry("skipChildren", "true");
 			Item[] folders = P.RunForRows(new ListResourcesOperation(), dbf, null);
-            dbf.HJ("query");
+            dbf.Remove("query");
 			ExpressionList<string> ids = new ExpressionList<string>();
 			if (folders.Length > 0)
 			{
@@ -272,7 +272,7 @@ namespace GoogleSheets {
 		{
 			dbf.AddEntry("query", BuildNameQuery(names, dbf));
 			Item[] files = P.RunForRows(new ListResourcesOperation(), dbf, null);
-            dbf.HJ("query");
+            dbf.Remove("query");
 			ExpressionList<string> ids = new ExpressionList<string>();
 			if (files.Length > 0)
 			{

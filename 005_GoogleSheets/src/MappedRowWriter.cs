@@ -15,7 +15,7 @@ namespace GoogleSheets
 
         protected internal override void WriteColumnNames(Item row, Int32 index) {
             Int32 counter = 0;
-            string[] cellValues = ErrorContext.aw(row.HM("values.*.formattedvalue*"));
+            string[] cellValues = ErrorContext.aw(row.GetNamesLike("values.*.formattedvalue*"));
             for (int x = 0; x < cellValues.Length; x++) {
                 // Letters for row orientation and R1, R2… for columns, the reverse of the base
                 // class; names are always lower-cased.

@@ -30,11 +30,11 @@ namespace GoogleSheets
 			// same layout.
 			if (!mapped)
 			{
-				SqlApiHelpers.MapResultColumns(a.Ha(), columns, context.GetInputItem(), mirrorMap, "other:mirror");
+				SqlApiHelpers.MapResultColumns(a.GetNameMap(), columns, context.GetInputItem(), mirrorMap, "other:mirror");
 				mapped = true;
 			}
 
-			SqlApiHelpers.CopyMatchedValues(a.Ha(), a.HY(), mirrorMap);
+			SqlApiHelpers.CopyMatchedValues(a.GetNameMap(), a.GetValues(), mirrorMap);
 		}
 	}
 }

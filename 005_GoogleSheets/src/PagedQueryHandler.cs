@@ -91,7 +91,7 @@ namespace GoogleSheets
                         while (oL.MoveNext())
                         {
                             var jd = oL.Current;
-                            string[] object_array = jd.HP();
+                            string[] object_array = jd.GetNames();
                             for (int object_idx = 0; object_idx < object_array.Length; object_idx++)
                             {
                                 string object_item = object_array[object_idx];
@@ -164,10 +164,10 @@ namespace GoogleSheets
         {
             // The request row is reset before each write so values from the previous row are not
             // carried over.
-            this.context.GetOutputItem().HJ(null);
-            this.context.GetOutputItem().He(true);
-            this.context.GetOutputItem().HZ(a.Ha());
-            this.context.GetOutputItem().bc(a.HY());
+            this.context.GetOutputItem().Remove(null);
+            this.context.GetOutputItem().SetIndexed(true);
+            this.context.GetOutputItem().SetNameMap(a.GetNameMap());
+            this.context.GetOutputItem().SetValues(a.GetValues());
             this.context.PushOutput();
         }
     }

@@ -125,7 +125,7 @@ namespace GoogleSheets {
 			rowCount++;
 			if(currentRow==null) {
 				// Only the first row is kept in currentRow.
-				currentRow=row.Ha();
+				currentRow=row.GetNameMap();
 			}
 			OnRowStart(row);
 			OnRowRead(row);

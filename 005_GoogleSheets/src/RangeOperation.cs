@@ -230,7 +230,7 @@ namespace GoogleSheets {
         }
         CellRegistry.p((object)cellName, (object)cellValue);
 
-        xmlTag.HJ("*");
+        xmlTag.Remove("*");
     }
 
     /// <summary>

@@ -79,7 +79,7 @@ namespace GoogleSheets
 
             // Get spreadsheet information
             Item parameters = context.NewItem();
-            foreach (string key in context.GetInputItem().HP())
+            foreach (string key in context.GetInputItem().GetNames())
             {
                 parameters.AddEntry(key, context.GetInput(key));
             }

@@ -148,17 +148,17 @@ namespace GoogleSheets
 			{
 				// Lists are filled only when empty, which keeps a second call from adding
 				// duplicate entries.
-				for (int I = 0; I < c.HG("repeatelementxpath"); I++)
+				for (int I = 0; I < c.GetValueCount("repeatelementxpath"); I++)
 				{
-					this.repeatElements.Add(c.Yk("repeatelementxpath", I));
+					this.repeatElements.Add(c.GetEntry("repeatelementxpath", I));
 				}
 			}
 
 			if (this.subRepeatElements.GetCount() == 0)
 			{
-				for (int I = 0; I < c.HG("subrepeatelement"); I++)
+				for (int I = 0; I < c.GetValueCount("subrepeatelement"); I++)
 				{
-					this.subRepeatElements.Add(c.Yk("subrepeatelement", I));
+					this.subRepeatElements.Add(c.GetEntry("subrepeatelement", I));
 				}
 			}
 
@@ -166,27 +166,27 @@ namespace GoogleSheets
 			{
 				// The loop count comes from "elementname", so each name must have a matching
 				// "elementpath" at the same index.
-				for (int I = 0; I < c.HG("elementname"); I++)
+				for (int I = 0; I < c.GetValueCount("elementname"); I++)
 				{
-					this.elementPaths.R(c.Yk("elementpath", I), c.Yk("elementname", I));
+					this.elementPaths.R(c.GetEntry("elementpath", I), c.GetEntry("elementname", I));
 				}
 			}
 
 			if (this.aggregatePaths.B() == 0)
 			{
-				for (int I = 0; I < c.HG("aggregatepath"); I++)
+				for (int I = 0; I < c.GetValueCount("aggregatepath"); I++)
 				{
 					// Aggregate entries are keyed by path, while delimited entries are keyed by
 					// name; AddAggregatePath and AddDelimitedPath keep these same directions.
-					this.aggregatePaths.R(c.Yk("aggregatepath", I), c.Yk("aggregatename", I));
+					this.aggregatePaths.R(c.GetEntry("aggregatepath", I), c.GetEntry("aggregatename", I));
 				}
 			}
 
 			if (this.delimitedPaths.B() == 0)
 			{
-				for (int I = 0; I < c.HG("delimitedpath"); I++)
+				for (int I = 0; I < c.GetValueCount("delimitedpath"); I++)
 				{
-					this.delimitedPaths.R(c.Yk("delimitedname", I), c.Yk("delimitedpath", I));
+					this.delimitedPaths.R(c.GetEntry("delimitedname", I), c.GetEntry("delimitedpath", I));
 				}
 			}
 		}

@@ -38,7 +38,7 @@ namespace GoogleSheets
 		{
 			if (this.writeResponse)
 			{
-				this.Request.GetOutputItem().He(true);
+				this.Request.GetOutputItem().SetIndexed(true);
 				// TrimIncompleteCharacter drops a trailing partial character left by the chunked
 				// appends.
 				this.Request.AddOutput(ResponseKey, this.content.TrimIncompleteCharacter());

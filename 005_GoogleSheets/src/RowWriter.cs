@@ -57,9 +57,9 @@ namespace GoogleSheets
 						Item writer = this.context.GetOutputItem();
 						unchecked
 						{
-							writer.He(true);
-							writer.HZ(this.columnMap);
-							writer.bc(this.values);
+							writer.SetIndexed(true);
+							writer.SetNameMap(this.columnMap);
+							writer.SetValues(this.values);
 							this.context.PushOutput();
 						}
 					}

@@ -33,7 +33,7 @@ internal class RssDataQuery
         {
             // Configured attribute expressions; when none are set, ReadRecords falls back to
             // collecting child element text.
-            attributePaths = Source.GetInputItem().HM("attr#");
+            attributePaths = Source.GetInputItem().GetNamesLike("attr#");
         }
     }
     /// <summary>
@@ -293,7 +293,7 @@ internal class RssDataQuery
                     SetCurrentPath((String)paths.I(index));
                     CollectAttribute(current, "@", false, 0, record);
                 }
-                String[] rawNames = Source != null ? Source.GetInputItem().HM("rawxml#") : new String[0];
+                String[] rawNames = Source != null ? Source.GetInputItem().GetNamesLike("rawxml#") : new String[0];
                 for (int raw = 0 ; raw < rawNames.Length; raw++)
                 {
                     CollectAttribute((String)paths.I(index), Source.GetInput(rawNames[raw]), true, raw, record);
@@ -866,7 +866,7 @@ internal class RssDataQuery
         ObjectMap values = new ObjectMap();
         for (int pattern = 0 ; pattern < patterns.Length; pattern++)
         {
-            String[] names = context.GetInputItem().HM(patterns[pattern]);
+            String[] names = context.GetInputItem().GetNamesLike(patterns[pattern]);
             for (int index = 0 ; index < names.Length; index++)
             {
                 String name = names[index];

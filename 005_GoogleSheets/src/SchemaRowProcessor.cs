@@ -55,11 +55,11 @@ namespace GoogleSheets
 		public override void ProcessRow(Item a)
 		{
 			int e;
-			foreach (string s in a.HP())
+			foreach (string s in a.GetNames())
 			{
-				if (a.Ha().ContainsKey(s) && !ErrorContext.fY(s))
+				if (a.GetNameMap().ContainsKey(s) && !ErrorContext.fY(s))
 				{
-					e = (int)a.Ha()[s];
+					e = (int)a.GetNameMap()[s];
 					this.nameToOrdinal.R(s, e);
 					this.ordinalToName.R(e, s);
 					this.registry.DetectColumnType(s, a.GetEntry(s));
@@ -78,7 +78,7 @@ namespace GoogleSheets
 		public override void OnStart(IRequestContext a)
 		{
 			// The current request row is included in inference before the columns are written.
-			if (a.GetOutputItem().HY().Count > 0)
+			if (a.GetOutputItem().GetValues().Count > 0)
 			{
 				this.ProcessRow(a.GetOutputItem());
 			}
@@ -120,7 +120,7 @@ namespace GoogleSheets
 
 		private void WriteColumn(IRequestContext context, TypeInferrer column, int ordinal)
 		{
-			context.GetOutputItem().HJ(null);
+			context.GetOutputItem().Remove(null);
 			// The "none" scheme forces every column to string.
 			string typeDetected = ErrorContext.YP(this.typeDetectionScheme, "none") ? "string" : column.GetTypeName();
 			string sColumnName = this.useSimpleNames ? ErrorContext.fH(column.GetName()) : column.GetName();

@@ -176,16 +176,16 @@ namespace GoogleSheets
             if (!ErrorContext.fY(row.GetEntry("")))
             {
                 row.AddEntry("ggl:rowid", row.GetEntry(""));
-                row.HJ("");
+                row.Remove("");
             }
 
             // Find out the order of the elements (columns) 
-            for (int j = 0; j < row.HG("xml:repeatelementorder"); j++)
+            for (int j = 0; j < row.GetValueCount("xml:repeatelementorder"); j++)
             {
-                if (row.Yk("xml:repeatelementorder", j).StartsWith("gsx:"))
+                if (row.GetEntry("xml:repeatelementorder", j).StartsWith("gsx:"))
                 {
-                    string element = row.Yk("xml:repeatelementorder", j);
-                    row.YQ("ggl:columnorder", element.Substring(element.IndexOf(":") + 1));
+                    string element = row.GetEntry("xml:repeatelementorder", j);
+                    row.AddToList("ggl:columnorder", element.Substring(element.IndexOf(":") + 1));
                 }
             }
 

@@ -236,7 +236,7 @@ namespace GoogleSheets
 
         foreach (Item row in rows)
         {
-          string[] keys = row.HP(); //[Keys]
+          string[] keys = row.GetNames(); //[Keys]
 
           foreach (string key in keys)
           {
@@ -569,7 +569,7 @@ namespace GoogleSheets
     {
       //Success/Failure
       row.AddEntry("ErrorMessage", row.GetEntry("message")); //Message will be null if there is no error.
-      row.AddEntry("Success", row.HG("message") == 0 ? "True" : "False");
+      row.AddEntry("Success", row.GetValueCount("message") == 0 ? "True" : "False");
       results.Add(row);
     }
     #endregion //Methods

@@ -71,7 +71,7 @@ namespace GoogleSheets {
 				string name = row.GetEntry("TableName");
 				if (ErrorContext.fY(name)) continue;
 				Hashtable extra = new Hashtable(StringComparer.OrdinalIgnoreCase);
-				foreach (string key in row.HP()) if (key.IndexOf(':') > 0) extra[key] = row.GetEntry(key);
+				foreach (string key in row.GetNames()) if (key.IndexOf(':') > 0) extra[key] = row.GetEntry(key);
 				list.Add(new TableInfo(connection.GetCatalogName(), connection.GetSchemaName(), name, "TABLE", null, row.GetEntry("Description"), false, extra));
 			}
 			return list.ToArray();
@@ -98,7 +98,7 @@ namespace GoogleSheets {
 				foreach (Item row in Run("MELMETRO.GOOGLESHEETSADOOPS.LISTCOLUMNS", input, null)) {
 					if (ErrorContext.fY(row.GetEntry("ColumnName"))) continue;
 					RequestParameters extra = new RequestParameters();
-					foreach (string key in row.HP()) if (key.IndexOf(':') > 0) extra.Add(key, row.GetEntry(key));
+					foreach (string key in row.GetNames()) if (key.IndexOf(':') > 0) extra.Add(key, row.GetEntry(key));
 					list.Add(ColumnFactory.Create(connection.GetCatalogName(), connection.GetSchemaName(), table, row.GetEntry("ColumnName"), ErrorContext.YI(row.GetEntry("ColumnSize"), "-1"),
 						ErrorContext.YD(row.GetEntry("Ordinal"), list.Count + 1) - 1, ErrorContext.YI(row.GetEntry("DataTypeName"), "string"), ErrorContext.Ys(row.GetEntry("IsKey"), false), true, null,
 						row.GetEntry("Description"), null, null, ErrorContext.Ys(row.GetEntry("IsReadOnly"), false), extra, false));
@@ -197,7 +197,7 @@ namespace GoogleSheets {
 				return -1;
 			Item byId = new Item();
 			if (statement.GetCriteria() is SqlCriteria) Criteria(statement.GetCriteria(), byId);
-			foreach (string key in byId.HP()) if (ErrorContext.YP(key, "Id")) return -1;
+			foreach (string key in byId.GetNames()) if (ErrorContext.YP(key, "Id")) return -1;
 			SqlSelectStatement select = new SqlSelectStatement();
 			select.SetTable((SqlTable)statement.GetTable().Clone());
 			select.GetColumns().Add(new SqlWildcardColumn());
@@ -331,7 +331,7 @@ namespace GoogleSheets {
 			foreach (Item row in new MetadataReader(connection, null).R(Info(script, null) ?? script)) {
 				if (!StringHelper.EqualsIgnoreCase(row.GetEntry("info:type"), kind)) continue;
 				RequestParameters extra = new RequestParameters();
-				foreach (string key in row.HP()) if (key.StartsWith("other:", StringComparison.OrdinalIgnoreCase)) extra.Add(key, row.GetEntry(key));
+				foreach (string key in row.GetNames()) if (key.StartsWith("other:", StringComparison.OrdinalIgnoreCase)) extra.Add(key, row.GetEntry(key));
 				list.Add(ColumnFactory.Create(connection.GetCatalogName(), connection.GetSchemaName(), table, row.GetEntry("info:name"), ErrorContext.YI(row.GetEntry("info:columnsize"), "-1"), list.Count,
 					ErrorContext.YI(row.GetEntry("info:datatype"), "string"), ErrorContext.Ys(row.GetEntry("info:iskey"), false), true, null, row.GetEntry("info:description"), null, null,
 					ErrorContext.Ys(row.GetEntry("info:isreadonly"), false), extra, false));

@@ -27,7 +27,7 @@ namespace GoogleSheets {
 			batch.h("/json/majorDimension", ErrorContext.YI(dbf.GetEntry("Orientation"), "ROWS"), CategoryCatalog<CategoryKind>.G);
 			int index = 0;
 			foreach (Item row in rowsToSend) {
-				foreach (string column in row.HP()) {
+				foreach (string column in row.GetNames()) {
 					if (ErrorContext.YP(column, "Id")) continue;
 					string value = row.GetEntry(column);
 					if (value == null) continue;

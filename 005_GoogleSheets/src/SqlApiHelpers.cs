@@ -610,8 +610,8 @@ namespace GoogleSheets
 			bool flag = index > -1;
 			if (flag)
 			{
-				request.xb("cookiename", name, index);
-				request.xb("cookievalue", value, index);
+				request.SetListEntry("cookiename", name, index);
+				request.SetListEntry("cookievalue", value, index);
 			}
 			else
 			{
@@ -1782,7 +1782,7 @@ namespace GoogleSheets
 			bool flag3 = settings != null;
 			if (flag3)
 			{
-				string[] array2 = settings.HP();
+				string[] array2 = settings.GetNames();
 				for (int j = 0; j < array2.Length; j++)
 				{
 					string text2 = array2[j];
@@ -2117,7 +2117,7 @@ namespace GoogleSheets
 					bool flag = text2.StartsWith(text + ":");
 					if (flag)
 					{
-						entries.m(text2).Hl();
+						entries.m(text2).Clear();
 						entries.B(text2);
 					}
 				}

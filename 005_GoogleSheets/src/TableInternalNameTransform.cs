@@ -13,7 +13,7 @@ namespace GoogleSheets
 
         public override void ProcessRow(Item a)
         {
-            SqlApiHelpers.MapColumnAliases(a.Ha(), this.tableInfo, "other:internalname");
+            SqlApiHelpers.MapColumnAliases(a.GetNameMap(), this.tableInfo, "other:internalname");
             // After the first row is mapped, HasRows returns false, so only one row is processed.
             this.isWritten = true;
         }

@@ -8,7 +8,7 @@ namespace GoogleSheets
     {
         public override void OnRow(Item a)
         {
-            this.hasEmptyRows = a.HY().Count <= 2;
+            this.hasEmptyRows = a.GetValues().Count <= 2;
         }
     }
 }

@@ -123,7 +123,7 @@ namespace GoogleSheets
                 
                 // Each key is "map:" plus a name; the key's value is the column, and Substring(4)
                 // drops "map:" to read the input holding the new value.
-                mapKeys = context.GetInputItem().HM("map:*");
+                mapKeys = context.GetInputItem().GetNamesLike("map:*");
                 
                 for (index = 0; index < mapKeys.Length; index++)
                 {
@@ -139,7 +139,7 @@ namespace GoogleSheets
             {
                 values = new ObjectMap();
                 
-                mapKeys = context.GetInputItem().HM("map:*");
+                mapKeys = context.GetInputItem().GetNamesLike("map:*");
                 
                 // Switch to entry
                 query.SetCurrentPath("/entry");

@@ -32,7 +32,7 @@ namespace GoogleSheets.Tests {
 
 		private static List<string> Cells(Item row) {
 			List<string> cells = new List<string>();
-			object value = row.HY()[0];
+			object value = row.GetValues()[0];
 			if (value is string) cells.Add((string)value);
 			else foreach (object cell in (IList)value) cells.Add((string)cell);
 			return cells;
@@ -96,7 +96,7 @@ namespace GoogleSheets.Tests {
 			Assert.Equal("1", rows[0].GetEntry("id"));
 			Assert.Equal("[\"a\",\"b\"]", rows[0].GetEntry("tags"));
 			Assert.Equal("{\"name\":\"x\"}", rows[0].GetEntry("owner"));
-			Assert.Equal(new[] { "id" }, rows[1].HP());
+			Assert.Equal(new[] { "id" }, rows[1].GetNames());
 		}
 
 		[Fact]

@@ -47,7 +47,7 @@ namespace GoogleSheets.Tests {
 			Assert.Equal("3", ann.GetEntry("id"));
 			Assert.Equal("Ann", ann.GetEntry("name"));
 			Assert.Null(ann.GetEntry("age"));
-			Assert.Equal(new[] { "rows@next", "id", "name", "age", "name1" }, ann.HP());
+			Assert.Equal(new[] { "rows@next", "id", "name", "age", "name1" }, ann.GetNames());
 		}
 
 		[Fact]

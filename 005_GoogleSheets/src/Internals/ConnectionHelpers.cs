@@ -9,19 +9,19 @@ namespace GoogleSheets {
 	/// </summary>
 	internal static partial class ConnectionHelpers {
 		public static void CopyParameters(Item from, Item to) {
-			foreach (string name in from.HP()) {
-				int count = from.HG(name);
-				ObjectList list = from.HY()[(int)from.Ha().O(name)] as ObjectList;
+			foreach (string name in from.GetNames()) {
+				int count = from.GetValueCount(name);
+				ObjectList list = from.GetValues()[(int)from.GetNameMap().O(name)] as ObjectList;
 				if (list == null) {
 					to.AddEntry(name, from.GetEntry(name));
 					continue;
 				}
-				for (int i = 0; i < count; i++) to.AddEntry(name + "#", from.Yk(name, i));
+				for (int i = 0; i < count; i++) to.AddEntry(name + "#", from.GetEntry(name, i));
 			}
 		}
 
 		public static void WriteColumnInfo(IRequestContext context, EvdeFen.Sql.ColumnInfo column) {
-			context.GetOutputItem().HJ(null);
+			context.GetOutputItem().Remove(null);
 			context.AddOutput("ColumnName", column.GetColumnName());
 			context.AddOutput("TableName", column.GetTableName());
 			context.AddOutput("Ordinal", column.GetOrdinal().ToString(CultureInfo.InvariantCulture));

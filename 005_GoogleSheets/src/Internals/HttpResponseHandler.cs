@@ -82,8 +82,8 @@ namespace GoogleSheets {
 				if (!step.HasRows()) continue;
 				step.ProcessRow(row);
 				if (step.HasFooter()) {
-					row.bc(new System.Collections.ArrayList());
-					row.HZ(new ObjectMap());
+					row.SetValues(new System.Collections.ArrayList());
+					row.SetNameMap(new ObjectMap());
 					return;
 				}
 			}

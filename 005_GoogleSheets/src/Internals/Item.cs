@@ -7,9 +7,9 @@ using System.Text.RegularExpressions;
 namespace GoogleSheets {
 	/// <summary>
 	/// One item of the operations: a request's settings, a response row or an output row. It holds
-	/// its values in order (HY) and a map of names to their positions (Ha); names match without
+	/// its values in order (GetValues) and a map of names to their positions (GetNameMap); names match without
 	/// regard to case. A value may be a list: AddEntry with a name ending in '#' appends to the list of
-	/// that name, HG counts a name's values and Yk reads one of them. HZ and bc replace the name map
+	/// that name, GetValueCount counts a name's values and GetEntry reads one of them. SetNameMap and SetValues replace the name map
 	/// and the values, so a row can be renamed or refilled as a whole.
 	/// </summary>
 	internal class Item {
@@ -44,7 +44,7 @@ namespace GoogleSheets {
 		}
 
 		/// <summary>Lets go of all names and values of the item.</summary>
-		public void Hl() { values.Clear(); names.Clear(); }
+		public void Clear() { values.Clear(); names.Clear(); }
 
 		/// <summary>The value of a name as text (the first one of a list); null when it is absent.</summary>
 		public string GetEntry(string name) {
@@ -86,10 +86,10 @@ namespace GoogleSheets {
 		}
 
 		/// <summary>Adds a value to the list of a name.</summary>
-		public void YQ(string name, string value) { AddEntry(name + "#", value); }
+		public void AddToList(string name, string value) { AddEntry(name + "#", value); }
 
 		/// <summary>Sets the value at a place of the list of a name, the list growing as far as that place.</summary>
-		public void xb(string name, string value, int index) {
+		public void SetListEntry(string name, string value, int index) {
 			int at = PositionOf(name);
 			ObjectList list = at < 0 ? null : values[at] as ObjectList;
 			if (list == null) {
@@ -113,7 +113,7 @@ namespace GoogleSheets {
 		}
 
 		/// <summary>How many values a name has: 0 when it is absent or null, the length of a list.</summary>
-		public int HG(string name) {
+		public int GetValueCount(string name) {
 			object value = ValueOf(name);
 			if (value == null) return 0;
 			ObjectList list = value as ObjectList;
@@ -121,7 +121,7 @@ namespace GoogleSheets {
 		}
 
 		/// <summary>One value of a name by its index (index 0 of a single value is the value).</summary>
-		public string Yk(string name, int index) {
+		public string GetEntry(string name, int index) {
 			object value = ValueOf(name);
 			ObjectList list = value as ObjectList;
 			if (list != null) value = index < list.Count ? list[index] : null;
@@ -130,7 +130,7 @@ namespace GoogleSheets {
 		}
 
 		/// <summary>Removes a name and its value; null, "" or "*" empties the item.</summary>
-		public void HJ(string name) {
+		public void Remove(string name) {
 			if (string.IsNullOrEmpty(name) || name == "*") {
 				values = new ObjectList();
 				names = NewNameMap();
@@ -147,7 +147,7 @@ namespace GoogleSheets {
 		}
 
 		/// <summary>The names, in the order of their values.</summary>
-		public string[] HP() {
+		public string[] GetNames() {
 			SortedList<int, string> ordered = new SortedList<int, string>();
 			foreach (DictionaryEntry entry in names) if (entry.Value is int && !ordered.ContainsKey((int)entry.Value)) ordered.Add((int)entry.Value, Convert.ToString(entry.Key, CultureInfo.InvariantCulture));
 			string[] result = new string[ordered.Count];
@@ -156,28 +156,28 @@ namespace GoogleSheets {
 		}
 
 		/// <summary>The names that fit a pattern in which '*' stands for any text, in order.</summary>
-		public string[] HM(string pattern) {
+		public string[] GetNamesLike(string pattern) {
 			Regex fit = new Regex("^" + Regex.Escape(pattern ?? "").Replace("\\*", ".*") + "$", RegexOptions.IgnoreCase | RegexOptions.Singleline);
 			List<string> result = new List<string>();
-			foreach (string name in HP()) if (fit.IsMatch(name)) result.Add(name);
+			foreach (string name in GetNames()) if (fit.IsMatch(name)) result.Add(name);
 			return result.ToArray();
 		}
 
 		/// <summary>The values in order.</summary>
-		public ObjectList HY() { return values; }
+		public ObjectList GetValues() { return values; }
 
 		/// <summary>The map of names to positions.</summary>
-		public ObjectMap Ha() { return names; }
+		public ObjectMap GetNameMap() { return names; }
 
 		/// <summary>Takes another map of names to positions.</summary>
-		public void HZ(ObjectMap map) {
+		public void SetNameMap(ObjectMap map) {
 			ObjectMap copy = NewNameMap();
 			if (map != null) foreach (DictionaryEntry entry in map) copy[entry.Key] = entry.Value;
 			names = copy;
 		}
 
 		/// <summary>Takes other values, keeping the names.</summary>
-		public void bc(ICollection newValues) {
+		public void SetValues(ICollection newValues) {
 			ObjectList copy = new ObjectList();
 			if (newValues != null) copy.AddRange(newValues);
 			values = copy;
@@ -191,8 +191,8 @@ namespace GoogleSheets {
 			Put(name, value);
 		}
 
-		/// <summary>Marks the item as filled by position (HZ and bc) rather than by name.</summary>
-		public void He(bool value) { indexed = value; }
+		/// <summary>Marks the item as filled by position (SetNameMap and SetValues) rather than by name.</summary>
+		public void SetIndexed(bool value) { indexed = value; }
 		public bool IsIndexed() { return indexed; }
 	}
 

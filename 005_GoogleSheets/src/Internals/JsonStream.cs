@@ -217,9 +217,9 @@ namespace GoogleSheets {
 			while (o.q()) {
 				m();
 				Item row = h.GetOutputItem();
-				row.He(true);
-				row.bc(o.F());
-				row.HZ(o.u());
+				row.SetIndexed(true);
+				row.SetValues(o.F());
+				row.SetNameMap(o.u());
 				if (t == null) h.PushOutput();
 				else t.xV(h);
 			}

@@ -77,14 +77,14 @@ namespace GoogleSheets {
 			if (settings == null) return;
 			if (!ErrorContext.fY(settings.GetUrl())) request.AddEntry("url", settings.GetUrl());
 			if (!ErrorContext.fY(settings.GetRequestType())) request.AddEntry("requesttype", settings.GetRequestType());
-			if (request.HG("repeatelementxpath") == 0)
+			if (request.GetValueCount("repeatelementxpath") == 0)
 				foreach (string path in settings.GetRepeatElements()) request.AddEntry("repeatelementxpath#", path);
-			if (request.HG("aggregatepath") == 0)
+			if (request.GetValueCount("aggregatepath") == 0)
 				foreach (System.Collections.Generic.KeyValuePair<string, string> path in settings.GetAggregatePaths()) {
 					request.AddEntry("aggregatepath#", path.Key);
 					request.AddEntry("aggregatename#", path.Value);
 				}
-			if (request.HG("delimitedname") == 0)
+			if (request.GetValueCount("delimitedname") == 0)
 				foreach (System.Collections.Generic.KeyValuePair<string, string> path in settings.GetDelimitedPaths()) {
 					request.AddEntry("delimitedname#", path.Key);
 					request.AddEntry("delimitedpath#", path.Value);

@@ -3,11 +3,11 @@ using System.Collections;
 
 namespace GoogleSheets {
 	/// <summary>
-	/// What an operation sees while it runs: its inputs (HY, aS), the input and output items, the
-	/// output rows it pushes (ar sets a value of the current output row, le pushes it), named
-	/// objects of the run (Hb, ae), the log (aG) and the running of other operations on an item (xV
-	/// with a listener for the rows, ao collecting the rows, aM ignoring them, xN collecting them
-	/// with a listener, aZ giving its rows one at a time while it runs).
+	/// What an operation sees while it runs: its inputs (GetInput), the input and output items, the
+	/// output rows it pushes (AddOutput sets a value of the current output row, PushOutput pushes it), named
+	/// objects of the run (GetObject, SetObject), the log (Log) and the running of other operations on an item (RunWithListener
+	/// with a listener for the rows, RunForRows collecting the rows, Run ignoring them, RunForRows collecting them
+	/// with a listener, RunAsIterator giving its rows one at a time while it runs).
 	/// </summary>
 	internal interface IRequestContext {
 		string GetInput(string name);

@@ -27,9 +27,9 @@ namespace GoogleSheets {
 		}
 
 		public string GetInput(string name) { return input.GetEntry(name); }
-		public string GetInput(string name, int index) { return input.Yk(name, index); }
+		public string GetInput(string name, int index) { return input.GetEntry(name, index); }
 		/// <summary>How many values an input has.</summary>
-		public int GetInputCount(string name) { return input.HG(name); }
+		public int GetInputCount(string name) { return input.GetValueCount(name); }
 		public void AddOutput(string name, string value) { current.AddEntry(name, value); }
 		public Item GetInputItem() { return input; }
 		public Item GetOutputItem() { return current; }

@@ -5,7 +5,7 @@ using System.Threading;
 
 namespace GoogleSheets {
 	/// <summary>
-	/// The rows of an operation read one at a time while it runs (IRequestContext.aZ): bV sets how
+	/// The rows of an operation read one at a time while it runs (IRequestContext.RunAsIterator): bV sets how
 	/// many seconds to wait for a row, ba how many rows may wait in the buffer, bY how many
 	/// background threads run the operation (0 runs it at once, in the caller's thread). HV starts
 	/// the run on its first call and tells whether another row came; bP pushes that row as the

@@ -177,8 +177,8 @@ namespace GoogleSheets {
 		/// <summary>Copies the values of one item into another; without overwrite a value already set stays.</summary>
 		public static void az(Item from, Item to, bool overwrite) {
 			if (from == null || to == null) return;
-			foreach (string name in from.HP()) {
-				if (overwrite || to.HG(name) == 0) to.SetRaw(name, from.GetRaw(name));
+			foreach (string name in from.GetNames()) {
+				if (overwrite || to.GetValueCount(name) == 0) to.SetRaw(name, from.GetRaw(name));
 			}
 		}
 

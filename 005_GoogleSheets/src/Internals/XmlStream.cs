@@ -226,9 +226,9 @@ namespace GoogleSheets {
 			while (j.Take(out values, out names)) {
 				rows++;
 				Item row = h.GetOutputItem();
-				row.He(true);
-				row.bc(values);
-				row.HZ(names);
+				row.SetIndexed(true);
+				row.SetValues(values);
+				row.SetNameMap(names);
 				if (listener == null) h.PushOutput();
 				else listener.xV(h);
 			}
