@@ -33,7 +33,7 @@ namespace GoogleSheets {
                         token = token + part[counter];
                         counter++;
                     }
-                    SetStartRowIndex(ErrorContext.YD(StringHelper.SubstringFrom(part, counter), 0));
+                    SetStartRowIndex(ErrorContext.ToInt(StringHelper.SubstringFrom(part, counter), 0));
                     SetStartColumnLetters(token);
                 }
                 else {
@@ -46,14 +46,14 @@ namespace GoogleSheets {
                         token = token + part[counter];
                         counter++;
                     }
-                    SetStartRowIndex(ErrorContext.YD(token, 0));
+                    SetStartRowIndex(ErrorContext.ToInt(token, 0));
                     counter++;
                     token = "";
                     while (counter < part.Length && part[counter] >= 48 && part[counter] <= 57) {
                         token = token + part[counter];
                         counter++;
                     }
-                    SetStartColumnIndex(ErrorContext.YD(token, 0));
+                    SetStartColumnIndex(ErrorContext.ToInt(token, 0));
                 }
             }
             else {
@@ -64,7 +64,7 @@ namespace GoogleSheets {
                         token = token + part[counter];
                         counter++;
                     }
-                    SetEndRowIndex(ErrorContext.YD(StringHelper.SubstringFrom(part, counter), 0));
+                    SetEndRowIndex(ErrorContext.ToInt(StringHelper.SubstringFrom(part, counter), 0));
                     SetEndColumnLetters(token);
                 }
                 else {
@@ -75,14 +75,14 @@ namespace GoogleSheets {
                         token = token + part[counter];
                         counter++;
                     }
-                    SetEndRowIndex(ErrorContext.YD(token, 0));
+                    SetEndRowIndex(ErrorContext.ToInt(token, 0));
                     counter++;
                     token = "";
                     while (counter < part.Length && part[counter] >= 48 && part[counter] <= 57) {
                         token = token + part[counter];
                         counter++;
                     }
-                    SetEndColumnIndex(ErrorContext.YD(token, 0));
+                    SetEndColumnIndex(ErrorContext.ToInt(token, 0));
                 }
             }
         }

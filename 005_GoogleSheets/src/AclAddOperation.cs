@@ -38,7 +38,7 @@ namespace GoogleSheets
 			scope = l.GetInput("scope");
 			type = l.GetInput("type");
 			role = l.GetInput("role");
-			sendemails = ErrorContext.Ys(l.GetInput("sendemails"), true);
+			sendemails = ErrorContext.ToBool(l.GetInput("sendemails"), true);
 			if( (ErrorContext.fY(id))  ||  (ErrorContext.fY(scope)) )
 				throw ApiErrorFactory.Create("DocsACLAddException", "The Id and scope must be specified.");
 			

@@ -26,9 +26,9 @@ namespace GoogleSheets {
          string sTitle = olEContext.GetInput("title");
          // The three flags always end up as "true" or "false", so these pairs are always emitted,
          // while the optional numeric ones are left out when blank.
-         string sHideGridlines = ErrorContext.Ys(olEContext.GetInput("hideGridlines"), false) ? "true" : "false";
-         string sRDirection = ErrorContext.Ys(olEContext.GetInput("rightToLeft"), false) ? "true" : "false";
-         string sHidden = ErrorContext.Ys(olEContext.GetInput("hidden"), false) ? "true" : "false";
+         string sHideGridlines = ErrorContext.ToBool(olEContext.GetInput("hideGridlines"), false) ? "true" : "false";
+         string sRDirection = ErrorContext.ToBool(olEContext.GetInput("rightToLeft"), false) ? "true" : "false";
+         string sHidden = ErrorContext.ToBool(olEContext.GetInput("hidden"), false) ? "true" : "false";
 
          string sSpreadsheetId = olEContext.GetInput("spreadsheetid"); 
          // SpreadsheetId is the only required input here; every other property is optional and is
@@ -39,27 +39,27 @@ namespace GoogleSheets {
          string sSheetId = olEContext.GetInput("Sheetid");
          // A value that does not parse becomes -1, so non-numeric text fails the same check as
          // zero or a negative number.
-         if (!ErrorContext.fY(sSheetId) && ErrorContext.YD(sSheetId, -1) <= 0) {
+         if (!ErrorContext.fY(sSheetId) && ErrorContext.ToInt(sSheetId, -1) <= 0) {
             throw new ApiException("500", "[{0}] parameter must be an integer greater than 0", "SheetId");
          }
          string sIndex = olEContext.GetInput("index");
-         if (!ErrorContext.fY(sIndex) && ErrorContext.YD(sIndex, -1) < 0) {
+         if (!ErrorContext.fY(sIndex) && ErrorContext.ToInt(sIndex, -1) < 0) {
             throw new ApiException("500", "[{0}] parameter must be an integer greater than or equal to 0", "Index");
          }
          string sRowCount = olEContext.GetInput("rowCount");
-         if (!ErrorContext.fY(sRowCount) && ErrorContext.YD(sRowCount, -1) <= 0) {
+         if (!ErrorContext.fY(sRowCount) && ErrorContext.ToInt(sRowCount, -1) <= 0) {
             throw new ApiException("500", "[{0}] parameter must be an integer greater than 0", "RowCount");
          }
          string sColumnCount = olEContext.GetInput("columnCount");
-         if (!ErrorContext.fY(sColumnCount) && ErrorContext.YD(sColumnCount, -1) <= 0) {
+         if (!ErrorContext.fY(sColumnCount) && ErrorContext.ToInt(sColumnCount, -1) <= 0) {
             throw new ApiException("500", "[{0}] parameter must be an integer greater than 0", "ColumnCount");
          }
          string sFrozenRowCount = olEContext.GetInput("frozenRowCount");
-         if (!ErrorContext.fY(sFrozenRowCount) && ErrorContext.YD(sFrozenRowCount, -1) <= 0) {
+         if (!ErrorContext.fY(sFrozenRowCount) && ErrorContext.ToInt(sFrozenRowCount, -1) <= 0) {
             throw new ApiException("500", "[{0}] parameter must be an integer greater than 0", "FrozenRowCount");
          }
          string sFrozenColumnCount = olEContext.GetInput("frozenColumnCount");
-         if (!ErrorContext.fY(sFrozenColumnCount) && ErrorContext.YD(sFrozenColumnCount, -1) <= 0) {
+         if (!ErrorContext.fY(sFrozenColumnCount) && ErrorContext.ToInt(sFrozenColumnCount, -1) <= 0) {
             throw new ApiException("500", "[{0}] parameter must be an integer greater than 0", "FrozenColumnCount");
          }
          string sSheetType = olEContext.GetInput("sheetType");

@@ -95,13 +95,13 @@ namespace GoogleSheets {
           try {
             // Each side is read as a boolean through Ys. If that throws, a side counts as false
             // when fY says it is empty.
-            return (!ErrorContext.Ys(leftText, false) || !ErrorContext.Ys(rightText, false)) ? 0 : 1;
+            return (!ErrorContext.ToBool(leftText, false) || !ErrorContext.ToBool(rightText, false)) ? 0 : 1;
           } catch (Exception) {
             return (ErrorContext.fY(leftText) || ErrorContext.fY(rightText)) ? 0 : 1;
           }
         case OpOr:
           try {
-            return (!ErrorContext.Ys(leftText, false) && !ErrorContext.Ys(rightText, false)) ? 0 : 1;
+            return (!ErrorContext.ToBool(leftText, false) && !ErrorContext.ToBool(rightText, false)) ? 0 : 1;
           } catch (Exception) {
             return (ErrorContext.fY(leftText) && ErrorContext.fY(rightText)) ? 0 : 1;
           }

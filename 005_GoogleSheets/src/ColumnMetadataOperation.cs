@@ -24,7 +24,7 @@ namespace GoogleSheets {
 		public virtual void Configure4(IRequestContext context) {
 			Configure(context);
 			// Custom fields are fetched unless IncludeCustomFields is explicitly false.
-			includeCustomFields=ErrorContext.Ys(((OperationContext)this).u.GetConnectionProperty("IncludeCustomFields"),true);
+			includeCustomFields=ErrorContext.ToBool(((OperationContext)this).u.GetConnectionProperty("IncludeCustomFields"),true);
 			J="get";
 			N="/";
 		}
@@ -74,16 +74,16 @@ namespace GoogleSheets {
 		/// these pairings in line with WriteColumnAttributes.
 		/// </summary>
 		public virtual ColumnDescriptor ReadColumnInfo(Item row,ColumnDescriptor column) {
-			column.IsKey=ErrorContext.Ys(row.GetEntry("info:iskey"),false);
+			column.IsKey=ErrorContext.ToBool(row.GetEntry("info:iskey"),false);
 			column.DataType=ErrorContext.YI(row.GetEntry("info:datatype"),"string");
 			column.Format=ErrorContext.YI(row.GetEntry("info:description"),"");
-			column.IsHidden=ErrorContext.Ys(row.GetEntry("info:filterable"),false);
+			column.IsHidden=ErrorContext.ToBool(row.GetEntry("info:filterable"),false);
 			column.Label=ErrorContext.YI(row.GetEntry("other:internalname"),"");
 			column.DefaultValue=ErrorContext.YI(row.GetEntry("other:filtername"),"");
 			column.Description=ErrorContext.YI(row.GetEntry("other:aggregate"),"");
-			column.Ordinal=ErrorContext.YD(row.GetEntry("info:columnsize"),-1);
-			column.IsReadOnly=ErrorContext.Ys(row.GetEntry("info:isreadonly"),false);
-			column.IsSearchable=ErrorContext.Ys(row.GetEntry("info:required"),false);
+			column.Ordinal=ErrorContext.ToInt(row.GetEntry("info:columnsize"),-1);
+			column.IsReadOnly=ErrorContext.ToBool(row.GetEntry("info:isreadonly"),false);
+			column.IsSearchable=ErrorContext.ToBool(row.GetEntry("info:required"),false);
 			column.Value=ErrorContext.YI(row.GetEntry("info:references"),"");
 			column.Alias=ErrorContext.YI(row.GetEntry("info:values"),"");
 			column.IsRequired=ErrorContext.YP(row.GetEntry("info:type"),"input");

@@ -16,8 +16,8 @@ namespace GoogleSheets
             emptyValue = (ErrorContext.YP(olEContext.GetInput("NullValueMode"), "ReadAsNull")) ? null : "";
             // The count is one more than the given value, and 0 when none is given, which turns
             // off the padding below.
-            columnCount = ErrorContext.YD(olEContext.GetInput("transform:colcount"), -1) + 1;
-            showEmptyRows = ErrorContext.Ys(olEContext.GetInput("ShowEmptyRows"), false);
+            columnCount = ErrorContext.ToInt(olEContext.GetInput("transform:colcount"), -1) + 1;
+            showEmptyRows = ErrorContext.ToBool(olEContext.GetInput("ShowEmptyRows"), false);
         }
         public override void ProcessRow(Item row) {
             ObjectList cells = new ObjectList();

@@ -141,10 +141,10 @@ namespace GoogleSheets {
 	    	    this.N = "/json/sheets/data/rowData";
             }
             string queryString = SheetsConnection.BuildReadQueryString(this.dbf);
-            string fields = ErrorContext.fV("sheets(data.rowData.values(formattedValue,effectiveFormat.backgroundColor))");
+            string fields = ErrorContext.UrlEncode("sheets(data.rowData.values(formattedValue,effectiveFormat.backgroundColor))");
             // The sheet name is single-quoted before the A1 range, giving for example 'My
             // Sheet'!A1:C10.
-            this.dbh += "'" + ErrorContext.fV(this.GetSheetName()) + "'" + "!" + this.Range.ToA1Notation() + (this.colorColumns.B() > 0 ? "&prettyPrint=false&fields=" + fields : "?" + queryString);
+            this.dbh += "'" + ErrorContext.UrlEncode(this.GetSheetName()) + "'" + "!" + this.Range.ToA1Notation() + (this.colorColumns.B() > 0 ? "&prettyPrint=false&fields=" + fields : "?" + queryString);
             dbf.AddEntry("range", Range.ToA1Notation());
         }
 
@@ -273,7 +273,7 @@ namespace GoogleSheets {
 				foreach (string column in columns) {
 					if (!ErrorContext.YP(column, "Id")) {
 						string cell = (ErrorContext.YP(orientation, "ROWS") ? (A1Range.ToColumnLetters(this.GetColumnOrdinal(column) - 1) + row.GetEntry("id")) :
-							(A1Range.ToColumnLetters(ErrorContext.YD(row.GetEntry("id"), 0) - 1) + this.GetColumnOrdinal(column)));
+							(A1Range.ToColumnLetters(ErrorContext.ToInt(row.GetEntry("id"), 0) - 1) + this.GetColumnOrdinal(column)));
 						string reference = "'" + this.GetSheetName() + "'!" + cell;
 						if (ErrorContext.YP(dbf.GetEntry("orientation"), "COLUMNS")) {
 							reference = "'" + this.GetSheetName() + "'!" + A1Range.ToColumnLetters(ErrorContext.PM(row.GetEntry("id")) - 1) + this.GetColumnOrdinal(column);

@@ -17,7 +17,7 @@ namespace GoogleSheets
 			for (int nIndex = 0; nIndex < oInfos.Length; nIndex++)
 			{
 				EvdeFen.Sql.ColumnInfo z = oInfos[nIndex];
-				if (ErrorContext.Ys(z.GetExtraInfo("iscurrency"), false))
+				if (ErrorContext.ToBool(z.GetExtraInfo("iscurrency"), false))
 				{
 					this.cols.Add(z.GetColumnName());
 				}

@@ -25,7 +25,7 @@ namespace GoogleSheets {
     public override string Evaluate(string av, string[] toks){
       int precision = 2;
       if(toks != null && toks.Length > 0){
-        precision = ErrorContext.YD(toks[0], 2);
+        precision = ErrorContext.ToInt(toks[0], 2);
       }
       // A value that cannot be parsed as a number is formatted as 0.
       double num = ErrorContext.YU(av, 0);

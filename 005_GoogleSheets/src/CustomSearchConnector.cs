@@ -255,18 +255,18 @@ namespace GoogleSheets
 				string prevVal = StringHelper.Substring(url, intLocationOfStart, intLocationOfEnd);
 				// Replaces the first "name=old" text with the new encoded value.
 				url = ErrorContext.aS(url, name + "=" + prevVal,
-					name + "=" + ErrorContext.fV(value));
+					name + "=" + ErrorContext.UrlEncode(value));
 			}
 			else
 			{
 				if (url.Contains("?"))
 				{
-					url = url + "&" + name + "=" + ErrorContext.fV(value);
+					url = url + "&" + name + "=" + ErrorContext.UrlEncode(value);
 				}
 				else
 				{
 					//We want to make sure it begins with a "?" in the url.
-					url = url + "?" + name + "=" + ErrorContext.fV(value);
+					url = url + "?" + name + "=" + ErrorContext.UrlEncode(value);
 				}
 			}
 

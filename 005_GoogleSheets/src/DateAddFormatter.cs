@@ -49,7 +49,7 @@ namespace GoogleSheets {
         // Blank tokens fall back to the defaults through YI and YD, so an empty interval still
         // means Minute.
         if(toks.Length > 0){ type = ErrorContext.YI(toks[0], "Minute"); }
-        if(toks.Length > 1){ interval = ErrorContext.YD(toks[1], 1); }
+        if(toks.Length > 1){ interval = ErrorContext.ToInt(toks[1], 1); }
         if(toks.Length > 2){ ofmt = toks[2]; }
         if(toks.Length > 3){ ifmt = toks[3]; }
         // With no output format, the input format is used for output too, so the result keeps the

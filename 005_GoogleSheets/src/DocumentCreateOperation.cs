@@ -50,7 +50,7 @@ namespace GoogleSheets
 				// The folder name is resolved to an id by searching entries, which is one extra
 				// request.
 				string id = FindEntryId(l, foldername, true);
-				uri = uri + "/" + ErrorContext.fV(id) + "/contents";
+				uri = uri + "/" + ErrorContext.UrlEncode(id) + "/contents";
 			}
 			
 			name = l.GetInput("name");

@@ -38,14 +38,14 @@ namespace GoogleSheets
 			
 			// isfolder defaults to false and is passed to the lookup to choose between folders and
 			// documents.
-			isfolder = ErrorContext.Ys(l.GetInput("isfolder"), false);
+			isfolder = ErrorContext.ToBool(l.GetInput("isfolder"), false);
 
 			// get document id
 			d = FindEntryId(l, name, isfolder);
 			
 			// rfc 2616 section 10.2.5 DELETE (ON SUCCESS) we don't have an etag to match (weak 
 			// validator) so we want to delete the document regardless of the version
-			uri = uri + "/" + ErrorContext.fV(d) + "?delete=true";
+			uri = uri + "/" + ErrorContext.UrlEncode(d) + "?delete=true";
 			
 			// use DELETE
 			response = null;

@@ -83,11 +83,11 @@ namespace GoogleSheets
 				}
 				else if(format.Equals("csv"))
 				{
-					link = link + "&exportFormat=csv&gid=" + ErrorContext.fV(l.GetInput("sheet"));
+					link = link + "&exportFormat=csv&gid=" + ErrorContext.UrlEncode(l.GetInput("sheet"));
 				}
 				else if(format.Equals("pdf"))
 				{
-					link = link + "&exportFormat=pdf&gid=" + ErrorContext.fV(l.GetInput("sheet"));
+					link = link + "&exportFormat=pdf&gid=" + ErrorContext.UrlEncode(l.GetInput("sheet"));
 				}
 				else if(format.Equals("ods"))
 				{
@@ -95,11 +95,11 @@ namespace GoogleSheets
 				}
 				else if(format.Equals("tsv"))
 				{
-					link = link + "&exportFormat=tsv&gid=" + ErrorContext.fV(l.GetInput("sheet"));
+					link = link + "&exportFormat=tsv&gid=" + ErrorContext.UrlEncode(l.GetInput("sheet"));
 				}
 				else if(format.Equals("html"))
 				{
-					link = link + "&exportFormat=html&gid=" + ErrorContext.fV(l.GetInput("sheet"));
+					link = link + "&exportFormat=html&gid=" + ErrorContext.UrlEncode(l.GetInput("sheet"));
 				}
 			}
 			//////////////////////////////////////////////
@@ -107,25 +107,25 @@ namespace GoogleSheets
 			//////////////////////////////////////////////
 			else if(ids[0].ToLower().Equals("document"))
 			{
-				link = codedocuments + ErrorContext.fV(ids[1]);
+				link = codedocuments + ErrorContext.UrlEncode(ids[1]);
 				// Documents send the format both as exportFormat and as format.
-				link = link  +  "&exportFormat=" + ErrorContext.fV(format)  +  "&format=" + ErrorContext.fV(format);
+				link = link  +  "&exportFormat=" + ErrorContext.UrlEncode(format)  +  "&format=" + ErrorContext.UrlEncode(format);
 			}
 			//////////////////////////////////////////////
 			// PRESENTATIONS
 			//////////////////////////////////////////////
 			else if(ids[0].ToLower().Equals("presentation"))
 			{
-				link = codepresentation + ErrorContext.fV(ids[1]);
-				link = link + "&exportFormat=" + ErrorContext.fV(format);
+				link = codepresentation + ErrorContext.UrlEncode(ids[1]);
+				link = link + "&exportFormat=" + ErrorContext.UrlEncode(format);
 			}
 			//////////////////////////////////////////////
 			// DRAWINGS
 			//////////////////////////////////////////////
 			else if(ids[0].ToLower().Equals("drawing"))
 			{
-				link = codedrawings + ErrorContext.fV(ids[1]);
-				link = link + "&exportFormat=" + ErrorContext.fV(format);
+				link = codedrawings + ErrorContext.UrlEncode(ids[1]);
+				link = link + "&exportFormat=" + ErrorContext.UrlEncode(format);
 			}
 			//////////////////////////////////////////////
 			// PDF - link from document data

@@ -38,8 +38,8 @@ namespace GoogleSheets {
         TeamDriveSupport = true;
       }
 
-      MaxRetries = ErrorContext.YD(Config.GetInput("MaximumRequestRetries"), 5);
-      RetryWaitSeconds = ErrorContext.YD(Config.GetInput("RetryWaitTime"), 2);
+      MaxRetries = ErrorContext.ToInt(Config.GetInput("MaximumRequestRetries"), 5);
+      RetryWaitSeconds = ErrorContext.ToInt(Config.GetInput("RetryWaitTime"), 2);
 
       if(!ErrorContext.fY(Config.GetInput("OAuthAccessToken"))) {
         AccessToken = Config.GetInput("OAuthAccessToken");
@@ -69,7 +69,7 @@ namespace GoogleSheets {
       if(!ErrorContext.fY(Config.GetInput("proxy_server")) && !Config.GetInput("proxy_auto").Equals("true")) {
         Connection.Rk(Config.GetInput("proxy_server"));
         if(!ErrorContext.fY(Config.GetInput("proxy_port"))) {
-          Connection.RC(ErrorContext.YD(Config.GetInput("proxy_port"), 0));
+          Connection.RC(ErrorContext.ToInt(Config.GetInput("proxy_port"), 0));
         }
 
         // What kind of proxy authentication should we use?
@@ -205,7 +205,7 @@ namespace GoogleSheets {
       Config.AddOutput("TeamDriveId",    Connection.AR(x));
 
       if(folder && 
-         !ErrorContext.Ys(Config.GetInput("skipChildren"), false)
+         !ErrorContext.ToBool(Config.GetInput("skipChildren"), false)
       ) {
         while(true) {
           Connection.g();
@@ -471,7 +471,7 @@ namespace GoogleSheets {
       if(!ErrorContext.fY(context.GetInput("Description"))) {
         Connection.O(itemIndex, context.GetInput("Description"));
       }
-      Connection.yd(itemIndex, ErrorContext.Ys(context.GetInput("Starred"), false));
+      Connection.yd(itemIndex, ErrorContext.ToBool(context.GetInput("Starred"), false));
 
       String parentIds = "";
       if(!ErrorContext.fY(context.GetInput("ParentIds"))) {
@@ -532,8 +532,8 @@ namespace GoogleSheets {
       if(!ErrorContext.fY(context.GetInput("Description"))) {
         Connection.O(itemIndex, context.GetInput("Description"));
       }
-      Connection.yd(itemIndex, ErrorContext.Ys(context.GetInput("Starred"), false));
-      Connection.C(itemIndex, ErrorContext.Ys(context.GetInput("Restricted"), false));
+      Connection.yd(itemIndex, ErrorContext.ToBool(context.GetInput("Starred"), false));
+      Connection.C(itemIndex, ErrorContext.ToBool(context.GetInput("Restricted"), false));
 
       if(!ErrorContext.fY(context.GetInput("Parents"))) {
         Connection.yJ(itemIndex, context.GetInput("Parents"));
@@ -683,7 +683,7 @@ namespace GoogleSheets {
       Configure(context); // Initialize the session
 
       Connection.q(ErrorContext.YI(context.GetInput("localfile"), null));
-      Connection.u(ErrorContext.Ys(context.GetInput("Overwrite"), false));
+      Connection.u(ErrorContext.ToBool(context.GetInput("Overwrite"), false));
 
       try {
         LogRequest("DownloadFile");
@@ -724,7 +724,7 @@ namespace GoogleSheets {
       if(!ErrorContext.fY(context.GetInput("Description"))) {
         Connection.O(itemIndex, context.GetInput("Description"));
       }
-      Connection.yd(itemIndex, ErrorContext.Ys(context.GetInput("Starred"), false));
+      Connection.yd(itemIndex, ErrorContext.ToBool(context.GetInput("Starred"), false));
       if(!ErrorContext.fY(context.GetInput("ParentIds"))) {
         Connection.yJ(itemIndex, context.GetInput("ParentIds"));
       }
@@ -768,7 +768,7 @@ namespace GoogleSheets {
       if(!ErrorContext.fY(context.GetInput("Description"))) {
         Connection.O(itemIndex, context.GetInput("Description"));
       }
-      Connection.yd(itemIndex, ErrorContext.Ys(context.GetInput("Starred"), false));
+      Connection.yd(itemIndex, ErrorContext.ToBool(context.GetInput("Starred"), false));
 
       string id = "";
       try {
@@ -831,8 +831,8 @@ namespace GoogleSheets {
         Connection.m(context.GetInput("NextPageToken"));
       }
 
-      int limit = ErrorContext.YD(context.GetInput("Limit"), -1);
-      int resultsSoFar = ErrorContext.YD(context.GetInput("ResultsSoFar"), 0);
+      int limit = ErrorContext.ToInt(context.GetInput("Limit"), -1);
+      int resultsSoFar = ErrorContext.ToInt(context.GetInput("ResultsSoFar"), 0);
       Connection.yU("pageSize", "" + (0 < limit && limit < 100 ? limit : 100));
 
       try {
@@ -938,8 +938,8 @@ namespace GoogleSheets {
         }
       }
 
-      int limit = ErrorContext.YD(context.GetInput("Limit"), -1);
-      int resultsSoFar = ErrorContext.YD(context.GetInput("ResultsSoFar"), 0);
+      int limit = ErrorContext.ToInt(context.GetInput("Limit"), -1);
+      int resultsSoFar = ErrorContext.ToInt(context.GetInput("ResultsSoFar"), 0);
       Connection.yU("pageSize", "" + (0 < limit && limit < 1000 ? limit : 1000));
 
       try {
@@ -1009,8 +1009,8 @@ namespace GoogleSheets {
         Connection.yU("useDomainAdminAccess", context.GetInput("DomainAdminAccess"));
       }
 
-      int limit = ErrorContext.YD(context.GetInput("Limit"), -1);
-      int resultsSoFar = ErrorContext.YD(context.GetInput("ResultsSoFar"), 0);
+      int limit = ErrorContext.ToInt(context.GetInput("Limit"), -1);
+      int resultsSoFar = ErrorContext.ToInt(context.GetInput("ResultsSoFar"), 0);
       Connection.yU("pageSize", "" + (0 < limit && limit < 100 ? limit : 100));
 
       try {

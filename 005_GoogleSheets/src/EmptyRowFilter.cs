@@ -15,7 +15,7 @@ namespace GoogleSheets
 
 		public override void Initialize(IRequestContext a)
 		{
-			this.showEmptyRows = ErrorContext.Ys(a.GetInput("showemptyrows"), false);
+			this.showEmptyRows = ErrorContext.ToBool(a.GetInput("showemptyrows"), false);
 		}
 
 		public override void OnRow(Item a)

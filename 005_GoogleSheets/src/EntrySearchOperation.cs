@@ -17,7 +17,7 @@ namespace GoogleSheets
 			string response = null;
 			// The query is passed through fV before being appended. With no query the URL ends in
 			// a bare "?".
-			string query = (ErrorContext.fY(context.GetInput("query")) ? "" : ErrorContext.fV(context.GetInput("query")));
+			string query = (ErrorContext.fY(context.GetInput("query")) ? "" : ErrorContext.UrlEncode(context.GetInput("query")));
 			try
 			{
 				response = this.SendRequest(GoogleServiceBase.GetAction, "", authToken, url + "?" + query);

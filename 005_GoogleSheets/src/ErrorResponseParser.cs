@@ -161,10 +161,10 @@ namespace GoogleSheets
 			rule.u(settings.GetEntry("errorretrypath", i));
 			rule.y(settings.GetEntry("errorretryvalue", i));
 			if (settings.GetValueCount("errormaxreqretries") > i) {
-				rule.s(ErrorContext.YD(settings.GetEntry("errormaxreqretries"), -1));
+				rule.s(ErrorContext.ToInt(settings.GetEntry("errormaxreqretries"), -1));
 			}
 			if (settings.GetValueCount("errorretrywaittime") > i) {
-				rule.F(ErrorContext.YD(settings.GetEntry("errorretrywaittime"), -1));
+				rule.F(ErrorContext.ToInt(settings.GetEntry("errorretrywaittime"), -1));
 			}
 			rule.B(match);
 			this.RetryPaths.Add(rule.h());

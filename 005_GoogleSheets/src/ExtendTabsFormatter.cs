@@ -27,7 +27,7 @@ namespace GoogleSheets {
       int width = 8;
       if(toks != null && toks.Length > 0){ 
         // A width of 0 or less removes the tabs.
-        width = ErrorContext.YD(toks[0], 8);
+        width = ErrorContext.ToInt(toks[0], 8);
       }
       string extender = "";
       int i;

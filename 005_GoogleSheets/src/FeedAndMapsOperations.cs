@@ -302,9 +302,9 @@ namespace GoogleSheets
 			if (!condition)
 			{
 				serviceUrl.bH("&origin=");
-				serviceUrl.bH(ErrorContext.fV(currentOperationState.GetInput("origin")));
+				serviceUrl.bH(ErrorContext.UrlEncode(currentOperationState.GetInput("origin")));
 				serviceUrl.bH("&destination=");
-				serviceUrl.bH(ErrorContext.fV(currentOperationState.GetInput("destination")));
+				serviceUrl.bH(ErrorContext.UrlEncode(currentOperationState.GetInput("destination")));
 			}
 			else
 				throw ApiErrorFactory.Create("DirectionsException", "The origins and the destinations must be specified.", new object[0]);
@@ -317,7 +317,7 @@ namespace GoogleSheets
 				serviceUrl.bH("&mode=");
 				// The value sent is lower-cased, while the row's travel_mode keeps the value as
 				// given; when mode is empty, travel_mode reports DRIVING.
-				serviceUrl.bH(ErrorContext.fV(currentOperationState.GetInput("mode").ToLower()));
+				serviceUrl.bH(ErrorContext.UrlEncode(currentOperationState.GetInput("mode").ToLower()));
 			}
 			else
 				mode = "DRIVING";
@@ -337,42 +337,42 @@ namespace GoogleSheets
 				}
 				// The waypoints list is lower-cased and then escaped, so the pipe separators are
 				// escaped along with the addresses.
-				serviceUrl.bH(ErrorContext.fV(currentOperationState.GetInput("waypoints").ToLower()));
+				serviceUrl.bH(ErrorContext.UrlEncode(currentOperationState.GetInput("waypoints").ToLower()));
 			}    
 			
             condition = ErrorContext.fY(currentOperationState.GetInput("alternatives"));
 			if (!condition)
 			{
 				serviceUrl.bH("&alternatives=");
-				serviceUrl.bH(ErrorContext.fV(currentOperationState.GetInput("alternatives").ToLower()));
+				serviceUrl.bH(ErrorContext.UrlEncode(currentOperationState.GetInput("alternatives").ToLower()));
 			}
 			
             condition = ErrorContext.fY(currentOperationState.GetInput("avoid"));
 			if (!condition)
 			{
 				serviceUrl.bH("&avoid=");
-				serviceUrl.bH(ErrorContext.fV(currentOperationState.GetInput("avoid").ToLower()));
+				serviceUrl.bH(ErrorContext.UrlEncode(currentOperationState.GetInput("avoid").ToLower()));
 			}
            
 			condition = ErrorContext.fY(currentOperationState.GetInput("units"));
 			if (!condition)
 			{
 				serviceUrl.bH("&units=");
-				serviceUrl.bH(ErrorContext.fV(currentOperationState.GetInput("units").ToLower()));
+				serviceUrl.bH(ErrorContext.UrlEncode(currentOperationState.GetInput("units").ToLower()));
 			}
             
 			condition = ErrorContext.fY(currentOperationState.GetInput("region"));
 			if (!condition)
 			{
 				serviceUrl.bH("&region=");
-				serviceUrl.bH(ErrorContext.fV(currentOperationState.GetInput("region").ToLower()));
+				serviceUrl.bH(ErrorContext.UrlEncode(currentOperationState.GetInput("region").ToLower()));
 			}
 			
 			condition = ErrorContext.fY(currentOperationState.GetInput("language"));
 			if (!condition)
 			{
 				serviceUrl.bH("&language=");
-				serviceUrl.bH(ErrorContext.fV(currentOperationState.GetInput("language").ToLower()));
+				serviceUrl.bH(ErrorContext.UrlEncode(currentOperationState.GetInput("language").ToLower()));
 			}
 
             response = new HttpClientSettings(currentOperationState.GetInputItem());
@@ -593,9 +593,9 @@ namespace GoogleSheets
 			if (!condition)
 			{
 				serviceUrl.bH("&origins=");
-				serviceUrl.bH(ErrorContext.fV(currentOperationState.GetInput("origins")));
+				serviceUrl.bH(ErrorContext.UrlEncode(currentOperationState.GetInput("origins")));
 				serviceUrl.bH("&destinations=");
-				serviceUrl.bH(ErrorContext.fV(currentOperationState.GetInput("destinations")));
+				serviceUrl.bH(ErrorContext.UrlEncode(currentOperationState.GetInput("destinations")));
 			}
 			else
 				throw ApiErrorFactory.Create("DistanceException", "The origins and the destinations must be specified.", new object[0]);
@@ -608,28 +608,28 @@ namespace GoogleSheets
                 serviceUrl.bH("&mode=");
                 // Unlike the avoid, units and language values below, mode is lower-cased before
                 // sending.
-                serviceUrl.bH(ErrorContext.fV(currentOperationState.GetInput("mode").ToLower()));
+                serviceUrl.bH(ErrorContext.UrlEncode(currentOperationState.GetInput("mode").ToLower()));
 			}
             
             condition = ErrorContext.fY(currentOperationState.GetInput("avoid"));
 			if (!condition)
 			{
                 serviceUrl.bH("&avoid=");
-                serviceUrl.bH(ErrorContext.fV(currentOperationState.GetInput("avoid")));
+                serviceUrl.bH(ErrorContext.UrlEncode(currentOperationState.GetInput("avoid")));
 			}
 
             condition = ErrorContext.fY(currentOperationState.GetInput("units"));
 			if (!condition)
 			{
                 serviceUrl.bH("&units=");
-                serviceUrl.bH(ErrorContext.fV(currentOperationState.GetInput("units")));
+                serviceUrl.bH(ErrorContext.UrlEncode(currentOperationState.GetInput("units")));
 			}
             
 			condition = ErrorContext.fY(currentOperationState.GetInput("language"));
 			if (!condition)
 			{
                 serviceUrl.bH("&language=");
-                serviceUrl.bH(ErrorContext.fV(currentOperationState.GetInput("language")));
+                serviceUrl.bH(ErrorContext.UrlEncode(currentOperationState.GetInput("language")));
 			}
             
             response.bJ(serviceUrl.ToString());
@@ -775,10 +775,10 @@ namespace GoogleSheets
 
             // The title is escaped before it goes into the query string; folders are searched
             // through the folder category with showfolders on.
-            serviceUrl = DefaultFeedUrl + "?title=" + ErrorContext.fV(name);
+            serviceUrl = DefaultFeedUrl + "?title=" + ErrorContext.UrlEncode(name);
             if (isCollection)
             {
-                serviceUrl = DefaultFeedUrl + "/-/folder?showfolders=true&title=" + ErrorContext.fV(name);
+                serviceUrl = DefaultFeedUrl + "/-/folder?showfolders=true&title=" + ErrorContext.UrlEncode(name);
             }
             // Exact-title matching is requested from the service, and the loop below still
             // compares titles itself.

@@ -28,7 +28,7 @@ namespace GoogleSheets {
             string sSheetid = olEContext.GetInput("Sheetid");
             // Zero is allowed here, although the message says greater than 0; only negative or
             // non-numeric ids are rejected.
-            if (!ErrorContext.fY(sSheetid) && (ErrorContext.YD(sSheetid, -1) < 0)) {
+            if (!ErrorContext.fY(sSheetid) && (ErrorContext.ToInt(sSheetid, -1) < 0)) {
                 throw new ApiException("500", "[{0}] parameter must be an integer greater than 0", "SheetId");
             }
             string sRange = olEContext.GetInput("Range");

@@ -41,7 +41,7 @@ namespace GoogleSheets{
 				throw new ApiException(ErrorContext.GetFunctionName(this), "You must set at least one parameter.");
 			}
 			// A start index that is missing or fails to parse as an integer falls back to 0.
-			int res = args.Length > 1 ? ErrorContext.YD(args[1],0) : 0;
+			int res = args.Length > 1 ? ErrorContext.ToInt(args[1],0) : 0;
 
 			// Clamping into 0..Length-1 keeps IndexOf from throwing on a start past the end or a
 			// negative start. On an empty value the upper bound becomes -1 and the lower clamp
@@ -338,7 +338,7 @@ namespace GoogleSheets{
 			bool slashes = false;
 			if(args != null && args.Length > 0){
 				// An argument that does not convert to a boolean falls back to false.
-				slashes = ErrorContext.Ys(args[0], false);
+				slashes = ErrorContext.ToBool(args[0], false);
 			}
 
 			string newBbq=System.Guid.NewGuid().ToString();
@@ -535,7 +535,7 @@ namespace GoogleSheets{
 			try {
 				// A value that does not convert falls back to false. An exception during
 				// conversion also yields the false value.
-				string converted = (ErrorContext.Ys(info, false) == true ? trueVal : falseVal);
+				string converted = (ErrorContext.ToBool(info, false) == true ? trueVal : falseVal);
 				return converted;
 			} catch(Exception) {
 				return falseVal;
@@ -581,7 +581,7 @@ namespace GoogleSheets{
 				throw new ApiException(ErrorContext.GetFunctionName(this), "Not enough arguments.");
 			}
 			// A non-numeric index parses as 0, which inserts at the front.
-			int i = ErrorContext.YD(args[0],0);
+			int i = ErrorContext.ToInt(args[0],0);
 			i = Math.Max(i, 0);
 			// The index is clamped to 0..Length, so a negative index prepends and an index past
 			// the end appends. For example, index 99 on "abc" with "X" gives "abcX".

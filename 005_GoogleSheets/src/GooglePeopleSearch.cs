@@ -19,26 +19,26 @@ namespace GoogleSheets
 			// with "&".
 			string url = GooglePlusServiceBase.p + "people/";
 			string query = context.GetInput("query");
-			url = url + "?query=" + ErrorContext.fV(query);
+			url = url + "?query=" + ErrorContext.UrlEncode(query);
 			string language = context.GetInput("language");
 			// Optional parameters are appended only when the input is non-empty, so the service
 			// applies its own defaults otherwise.
 			flag = ErrorContext.fY(language);
 			if (!flag)
 			{
-				url = url + "&language=" + ErrorContext.fV(language);
+				url = url + "&language=" + ErrorContext.UrlEncode(language);
 			}
 			string maxResults = context.GetInput("maxresults");
 			flag = ErrorContext.fY(maxResults);
 			if (!flag)
 			{
-				url = url + "&maxResults=" + ErrorContext.fV(maxResults);
+				url = url + "&maxResults=" + ErrorContext.UrlEncode(maxResults);
 			}
 			string pageToken = context.GetInput("pagetoken");
 			flag = ErrorContext.fY(pageToken);
 			if (!flag)
 			{
-				url = url + "&pageToken=" + ErrorContext.fV(pageToken);
+				url = url + "&pageToken=" + ErrorContext.UrlEncode(pageToken);
 			}
 			string response = this.SendRequest(GoogleServiceBase.GetAction, null, null, url);
 			this.h = new JsonReader();

@@ -32,29 +32,29 @@ namespace GoogleSheets
 				string serchquery = p.GetInput("query");
                 // The query goes in even when it is empty, so the "?" is always present and every
                 // later part can safely begin with "&".
-                Gh += "?query=" + ErrorContext.fV(serchquery);
+                Gh += "?query=" + ErrorContext.UrlEncode(serchquery);
 
 				// Restrict results to a specified language. Use any ISO 2-letter language code
 				string language = p.GetInput("language");
                 if (!ErrorContext.fY(language))
-					Gh += "&language=" + ErrorContext.fV(language);
+					Gh += "&language=" + ErrorContext.UrlEncode(language);
 				
                 // The maximum number of activities to include in the response
 				string maxresults = p.GetInput("maxresults");
                 if (!ErrorContext.fY(maxresults))
-					Gh += "&maxResults=" + ErrorContext.fV(maxresults);
+					Gh += "&maxResults=" + ErrorContext.UrlEncode(maxresults);
 				
                 // Specifies how to order search results (recent or best)
 				string orderby = p.GetInput("orderby");
                 // Lower-cased because the description offers "recent" and "best" in lower case, so
                 // "Recent" is accepted as well.
                 if (!ErrorContext.fY(orderby))
-					Gh += "&orderBy=" + ErrorContext.fV(orderby.ToLower());
+					Gh += "&orderBy=" + ErrorContext.UrlEncode(orderby.ToLower());
 				
                 // Token for specifying the next page in the list
 				string ytoken = p.GetInput("pagetoken");
                 if (!ErrorContext.fY(ytoken))
-					Gh += "&pageToken=" + ErrorContext.fV(ytoken);
+					Gh += "&pageToken=" + ErrorContext.UrlEncode(ytoken);
 
 				// This call is not wrapped in a try block, so a failed request propagates straight
 				// to the caller, unlike the two commands below.
@@ -335,23 +335,23 @@ namespace GoogleSheets
 
 				// "alt=json" starts the query string, so every optional part after it begins with
 				// "&".
-				Gh += ErrorContext.fV(activityId) + "/comments?alt=json";
+				Gh += ErrorContext.UrlEncode(activityId) + "/comments?alt=json";
 				
                 // The maximum number of comments to include in the response
 				string maxresults = p.GetInput("maxresults");
                 if (!ErrorContext.fY(maxresults))
-					Gh += "&maxResults=" + ErrorContext.fV(maxresults);
+					Gh += "&maxResults=" + ErrorContext.UrlEncode(maxresults);
 				
                 // Specifies the order of the comments (ascending or descending)
 				string sortorder = p.GetInput("sortorder");
                 // Lower-cased to match the listed values "ascending" and "descending".
                 if (!ErrorContext.fY(sortorder))
-					Gh += "&sortOrder=" + ErrorContext.fV(sortorder.ToLower());
+					Gh += "&sortOrder=" + ErrorContext.UrlEncode(sortorder.ToLower());
 
 				// Token for specifying the next page in the list
 				string ytoken = p.GetInput("pagetoken");
                 if (!ErrorContext.fY(ytoken))
-					Gh += "&pageToken=" + ErrorContext.fV(ytoken);
+					Gh += "&pageToken=" + ErrorContext.UrlEncode(ytoken);
 
 				// Starts out empty so that it is definitely assigned for the compiler when the
 				// request throws.
@@ -525,7 +525,7 @@ namespace GoogleSheets
                 if (ErrorContext.fY(userId))
 					throw ApiErrorFactory.Create("PlusPeopleGetException", "The UserId parameter must be specified.", new object[0]);
 
-                Gh += ErrorContext.fV(userId);
+                Gh += ErrorContext.UrlEncode(userId);
 				
 				string authToken = p.GetInput("authtoken");
                 // Only the exact lower-case value "me" triggers this check. Any other id can be

@@ -27,12 +27,12 @@ namespace GoogleSheets
 
 		public override void Initialize(IRequestContext a)
 		{
-			headerEnabled = ErrorContext.Ys(a.GetInput("header"), false);
-			this.pushDummy = ErrorContext.Ys(a.GetInput("transform:pushdummy"), false);
+			headerEnabled = ErrorContext.ToBool(a.GetInput("header"), false);
+			this.pushDummy = ErrorContext.ToBool(a.GetInput("transform:pushdummy"), false);
 			columnMap = new ObjectMap();
 			nameCounts = new ObjectMap();
 			hasIndexedColumns = false;
-			this.respectCase = ErrorContext.Ys(a.GetInput("transform:respectcase"), false);
+			this.respectCase = ErrorContext.ToBool(a.GetInput("transform:respectcase"), false);
 		}
 
 		public override void ProcessRow(Item a)

@@ -11,7 +11,7 @@ namespace GoogleSheets {
 		private int iteratorPageSize;
 		public override void Send() {
 			// Default page size here is 1000, unlike 500 in the paged base.
-			iteratorPageSize=ErrorContext.YD(dbf.GetEntry("PageSize"),1000);
+			iteratorPageSize=ErrorContext.ToInt(dbf.GetEntry("PageSize"),1000);
 			StateStore store=(StateStore)(object)P.GetObject("StateStore");
 			iterator=(IteratorState)(object)store.ar("ITERATOR");
 			// Returns early when an iterator exists and a rows@next value is also set.
@@ -28,7 +28,7 @@ namespace GoogleSheets {
 				iterator=new IteratorState();
 				P.SetObject("OpSettings",((OperationContext)this).s);
 				iterator.A=P.RunAsIterator(processor,dbf);
-				int timeout=ErrorContext.YD(P.GetInput("Timeout"),300);
+				int timeout=ErrorContext.ToInt(P.GetInput("Timeout"),300);
 				// Timeout is never below 300, e.g. 120 becomes 300 and 600 stays 600.
 				iterator.A.bV(timeout>300?timeout:300);
 				// Buffer is five pages, e.g. 5000 rows for a page size of 1000.

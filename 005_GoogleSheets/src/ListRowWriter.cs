@@ -15,10 +15,10 @@ namespace GoogleSheets
 
 
         public override void Initialize(IRequestContext olEContext) {
-            hasHeader = ErrorContext.Ys(olEContext.GetInput("header"), false);
+            hasHeader = ErrorContext.ToBool(olEContext.GetInput("header"), false);
             isColumnOrientation = ErrorContext.YP(olEContext.GetInput("Orientation"), "columns");
             primaryKey = ErrorContext.YI(olEContext.GetInput("PrimaryKey"), "id");
-            respectCase = ErrorContext.Ys(olEContext.GetInput("transform:respectcase"), false);
+            respectCase = ErrorContext.ToBool(olEContext.GetInput("transform:respectcase"), false);
             values = new ObjectMap();
         }
         public override void ProcessRow(Item ojDXRow) {

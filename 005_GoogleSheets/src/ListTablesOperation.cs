@@ -41,13 +41,13 @@ namespace GoogleSheets {
 				}
 			}
 			// UseSimpleNames defaults to false when the property is unset or unparsable.
-			bool useSimpleNames = ErrorContext.Ys(u.GetConnectionProperty("UseSimpleNames"), false);
+			bool useSimpleNames = ErrorContext.ToBool(u.GetConnectionProperty("UseSimpleNames"), false);
 			KeyIndexMap<string, TableDefinition> definedTables = ParseDefinedTables();
 			dbf.Remove("NextPageToken");
 			dbf.AddEntry("requesttype", "GET");
 			// With ShowTrashedFiles on, the query starts with the mimeType clause alone; otherwise
 			// the trashed filter is prefixed to it.
-			string query = ErrorContext.Ys(dbf.GetEntry("ShowTrashedFiles"), false) ? "" : "trashed=false and ";
+			string query = ErrorContext.ToBool(dbf.GetEntry("ShowTrashedFiles"), false) ? "" : "trashed=false and ";
 			// When folder names are given, the first listing looks for folders, not spreadsheets;
 			// ListSpreadsheets later swaps the mimeType back once folder ids are resolved.
 			if (folderNames.GetCount() > 0)
@@ -112,8 +112,8 @@ namespace GoogleSheets {
 						// failure aborts the listing with the spreadsheet id appended.
 						if (exception is NotFoundError)
 						{
-							retryWaitTime = ErrorContext.YD(u.GetConnectionProperty("RetryWaitTime"), 2000);
-							remainingRetries = ErrorContext.YD(u.GetConnectionProperty("MaximumRequestRetries"), 4);
+							retryWaitTime = ErrorContext.ToInt(u.GetConnectionProperty("RetryWaitTime"), 2000);
+							remainingRetries = ErrorContext.ToInt(u.GetConnectionProperty("MaximumRequestRetries"), 4);
 							sheetRows = RequestWithRetry(dbf, P);
 						}
 						else

@@ -39,9 +39,9 @@ namespace GoogleSheets
          String updatedMin = context.GetInput("updatedmin");
          // showcompleted defaults to true, while showdeleted and showhidden default to false.
          // Describe states the same defaults, so change both places together.
-         bool showCompleted = ErrorContext.Ys(context.GetInput("showcompleted"), true);
-         bool showDeleted = ErrorContext.Ys(context.GetInput("showdeleted"), false);
-         bool showHidden = ErrorContext.Ys(context.GetInput("showhidden"), false);
+         bool showCompleted = ErrorContext.ToBool(context.GetInput("showcompleted"), true);
+         bool showDeleted = ErrorContext.ToBool(context.GetInput("showdeleted"), false);
+         bool showHidden = ErrorContext.ToBool(context.GetInput("showhidden"), false);
          // The three flags are always sent, so this first parameter can open the query with "?"
          // and every later one can use "&". For tasklistid "abc", the URL so far ends in
          // lists/abc/tasks?showCompleted=...

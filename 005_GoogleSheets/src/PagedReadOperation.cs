@@ -28,9 +28,9 @@ namespace GoogleSheets {
 			nextPageToken=dbf.GetEntry("rows@next");
 			pageProvider=(PageProvider)(object)context.GetObject("PageProvider");
 			// Page size defaults to 500 when unset or unparsable.
-			defaultPageSize=pageSize=ErrorContext.YD(dbf.GetEntry("PageSize"),500);
+			defaultPageSize=pageSize=ErrorContext.ToInt(dbf.GetEntry("PageSize"),500);
 			// Client paging needs both the connection setting and subclass support.
-			clientSidePaging=ErrorContext.Ys(dbf.GetEntry("UseClientSidePaging"),false)&&SupportsClientPaging();
+			clientSidePaging=ErrorContext.ToBool(dbf.GetEntry("UseClientSidePaging"),false)&&SupportsClientPaging();
 		}
 		public virtual void Send() {
 			GetSpreadsheetId();
@@ -44,7 +44,7 @@ namespace GoogleSheets {
 				// provider and no request is sent.
 				if(ErrorContext.fY(nextPageToken)) {
 					((PagingHelper)(object)pageProvider).v(pageSize);
-					((PagingHelper)(object)pageProvider).n(ErrorContext.YD(currentOffset,0));
+					((PagingHelper)(object)pageProvider).n(ErrorContext.ToInt(currentOffset,0));
 					pageProvider.aT("foo");
 					sendRequest=false;
 					return;
@@ -84,7 +84,7 @@ namespace GoogleSheets {
 					FilterEntry filter=((OperationContext)this).d.GetConditions().m((string)keys.HQ());
 					// Filters on mirror columns are copied into request settings under the
 					// lowercase column name.
-					if(filter.GetColumnInfo()!=null&&ErrorContext.Ys(filter.GetColumnInfo().GetExtraInfo("other:mirror"),false)) {
+					if(filter.GetColumnInfo()!=null&&ErrorContext.ToBool(filter.GetColumnInfo().GetExtraInfo("other:mirror"),false)) {
 						dbf.AddEntry(filter.GetColumnInfo().GetColumnName().ToLower(),filter.GetValue());
 					}
 				}

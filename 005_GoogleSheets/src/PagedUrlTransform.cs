@@ -12,9 +12,9 @@ namespace GoogleSheets
             this.keyAttribute = text;
             this.urlParam = a.GetInput("UrlParam");
             this.rowCount = 0;
-            this.pageSize = ErrorContext.YD(a.GetInput(PageSizeKey), -1);
+            this.pageSize = ErrorContext.ToInt(a.GetInput(PageSizeKey), -1);
             // A single-row request starts with isPaged false.
-            this.isPaged = !ErrorContext.Ys(a.GetInput("isSingleRow"), false);
+            this.isPaged = !ErrorContext.ToBool(a.GetInput("isSingleRow"), false);
         }
 
         public override void OnRow(Item a)

@@ -37,7 +37,7 @@ namespace GoogleSheets {
       int firstRow       = 1;
       int firstCell       = 1;
       bool rowCellFlag    = false;
-      ShowFormula     = ErrorContext.Ys(xml.GetInput("showformula"), false);
+      ShowFormula     = ErrorContext.ToBool(xml.GetInput("showformula"), false);
 
       // minrow or maxrow takes priority over range; once either is given the range input is
       // ignored. LastColumn is not set here, so the row query relies on HasRowFilter being set
@@ -45,8 +45,8 @@ namespace GoogleSheets {
       if (!ErrorContext.fY(maxRow) || !ErrorContext.fY(minRow)) {
         // do a row query
         rowCellFlag = true;
-        firstRow = ErrorContext.YD(minRow, 1);
-        LastRow = ErrorContext.YD(maxRow, -1);
+        firstRow = ErrorContext.ToInt(minRow, 1);
+        LastRow = ErrorContext.ToInt(maxRow, -1);
       } else {
         if (!ErrorContext.fY(range)) {
           // range was specified
@@ -121,9 +121,9 @@ namespace GoogleSheets {
         // A requested maxrow above the worksheet's row count is cut to that count. RowCount is
         // compared here after the feed is resolved, since it is set while the worksheet is looked
         // up.
-        if (!ErrorContext.fY(RowCount) && ErrorContext.YD(maxRow, 0) > ErrorContext.YD(RowCount, 0)) {
+        if (!ErrorContext.fY(RowCount) && ErrorContext.ToInt(maxRow, 0) > ErrorContext.ToInt(RowCount, 0)) {
           maxRow = RowCount;
-          LastRow = ErrorContext.YD(maxRow, -1);
+          LastRow = ErrorContext.ToInt(maxRow, -1);
         }
 
         bool isMinRowSpecified  = !ErrorContext.fY(minRow);
@@ -144,7 +144,7 @@ namespace GoogleSheets {
         HasRowFilter = true;
       } else {
         if (!ErrorContext.fY(range)) {
-          Out = Out + "?range=" + ErrorContext.fV(range);
+          Out = Out + "?range=" + ErrorContext.UrlEncode(range);
         }
       }
 

@@ -141,7 +141,7 @@ namespace GoogleSheets
 			// it.
 			if (!this.useTransformSink && !ErrorContext.fY(c.GetEntry("usetransformsink")))
 			{
-				this.useTransformSink = ErrorContext.Ys(c.GetEntry("usetransformsink"), false);
+				this.useTransformSink = ErrorContext.ToBool(c.GetEntry("usetransformsink"), false);
 			}
 
 			if (this.repeatElements.GetCount() == 0)

@@ -1073,7 +1073,7 @@ internal class RssDataQuery
     }
     public virtual bool HasXPath(String path)
     {
-        bool result = ErrorContext.Ys(((FeedCacheSettings)Cache).ow("HasXPath=" + path), false);
+        bool result = ErrorContext.ToBool(((FeedCacheSettings)Cache).ow("HasXPath=" + path), false);
         return result;
     }
     public virtual String GetCurrentName()

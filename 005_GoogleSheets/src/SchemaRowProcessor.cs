@@ -31,11 +31,11 @@ namespace GoogleSheets
 		{
 			this.registry = new ColumnTypeRegistry();
 			// PercentageToDecimal lets values with a trailing symbol be read as numbers.
-			this.registry.SetAllowTrailing(ErrorContext.Ys(a.GetInput("PercentageToDecimal"), false));
-			this.rowScanDepth = ErrorContext.YD(a.GetInput("RowScanDepth"), 100);
+			this.registry.SetAllowTrailing(ErrorContext.ToBool(a.GetInput("PercentageToDecimal"), false));
+			this.rowScanDepth = ErrorContext.ToInt(a.GetInput("RowScanDepth"), 100);
 			this.rowsScanned = 0;
 			this.tableName = a.GetInput("TableName");
-			this.useSimpleNames = ErrorContext.Ys(a.GetInput("UseSimpleNames"), false);
+			this.useSimpleNames = ErrorContext.ToBool(a.GetInput("UseSimpleNames"), false);
 			this.primaryKey = ErrorContext.YI(a.GetInput("PrimaryKey"), "");
 			this.typeDetectionScheme = a.GetInput("TypeDetectionScheme");
 			this.ordinalToName = new KeyIndexMap<int, string>();

@@ -117,18 +117,18 @@ namespace GoogleSheets
             // only if no row id is specified
             if (ErrorContext.fY(rowId))
             {
-                url = url + "?start-index=" + ErrorContext.fV(start) + "&reverse=" + ErrorContext.fV(reverse);
+                url = url + "?start-index=" + ErrorContext.UrlEncode(start) + "&reverse=" + ErrorContext.UrlEncode(reverse);
                 if (!ErrorContext.fY(orderBy))
                 {
-                    url = url + "&orderby=" + ErrorContext.fV(orderBy);
+                    url = url + "&orderby=" + ErrorContext.UrlEncode(orderBy);
                 }
                 if (!ErrorContext.fY(maxResults))
                 {
-                    url = url + "&max-results=" + ErrorContext.fV(maxResults);
+                    url = url + "&max-results=" + ErrorContext.UrlEncode(maxResults);
                 }
                 if (!ErrorContext.fY(query))
                 {
-                    url = url + "&sq=" + ErrorContext.fV(query);
+                    url = url + "&sq=" + ErrorContext.UrlEncode(query);
                 }
             }
 
@@ -195,7 +195,7 @@ namespace GoogleSheets
         private void QueryVisualizationApi(IRequestContext context, string visApiLink, string query, string token)
         {
             // Construct the request URL
-            string url = visApiLink + "&tq=" + ErrorContext.fV(query);
+            string url = visApiLink + "&tq=" + ErrorContext.UrlEncode(query);
             // Send HTTP GET request to the Google server to get the data
             string response = SendRequest(GoogleServiceBase.GetAction, null, token, url);
             if (!ErrorContext.fY(response))

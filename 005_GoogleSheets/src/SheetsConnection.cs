@@ -155,9 +155,9 @@ namespace GoogleSheets
       // Stored procedures and table names that are empty or equal to "sheets" stop after the
       // settings and column setup, so Range and Table stay unset in those cases.
       bool isProcedure = false;
-      ShowEmptyRows = ErrorContext.Ys(dbf.GetEntry("showEmptyRows"), false);
-      HasHeader = ErrorContext.Ys(dbf.GetEntry("header"), true);
-      PageSize = ErrorContext.YD(base.u.GetConnectionProperty("PageSize"), 1000);
+      ShowEmptyRows = ErrorContext.ToBool(dbf.GetEntry("showEmptyRows"), false);
+      HasHeader = ErrorContext.ToBool(dbf.GetEntry("header"), true);
+      PageSize = ErrorContext.ToInt(base.u.GetConnectionProperty("PageSize"), 1000);
 
       //The following should only happen here if we do not have a stored procedure.
       bool skipStatement = (l == null ? true : l.IsStoredProcedure());
@@ -186,7 +186,7 @@ namespace GoogleSheets
       // does not parse, it falls back to 0.
       if (!dbg.y())
       {
-        HeaderIndex = ErrorContext.YD(SqlApiHelpers.FindColumnInfo("Id", dbg).GetExtraInfo("other:headerindex"), 0);
+        HeaderIndex = ErrorContext.ToInt(SqlApiHelpers.FindColumnInfo("Id", dbg).GetExtraInfo("other:headerindex"), 0);
       }
     }
 
@@ -196,7 +196,7 @@ namespace GoogleSheets
     /// </summary>
     private void ApplyTableRange(EvdeFen.Sql.TableInfo table)
     {
-      bool noUserRange = !ErrorContext.Ys(table.GetExtraInfo("other:IsUserDefine"), false) || ErrorContext.fY(table.GetExtraInfo("other:Range"));
+      bool noUserRange = !ErrorContext.ToBool(table.GetExtraInfo("other:IsUserDefine"), false) || ErrorContext.fY(table.GetExtraInfo("other:Range"));
 
       if (!noUserRange)
       {
@@ -316,7 +316,7 @@ namespace GoogleSheets
         {
           // When the sheet has a header, an unknown column is an error. Without a header, the
           // column name is treated as a column letter and a column is created on the fly.
-          known = ErrorContext.Ys(dbf.GetEntry("Header"), true);
+          known = ErrorContext.ToBool(dbf.GetEntry("Header"), true);
 
           if (known)
           {
@@ -379,7 +379,7 @@ namespace GoogleSheets
       else //We want to scan.
       {
         int offset = 0, rowCount = 0;
-        bool hasHeader = ErrorContext.Ys(dbf.GetEntry("Header"), true);
+        bool hasHeader = ErrorContext.ToBool(dbf.GetEntry("Header"), true);
 
         check = (l != null) && (l.GetStatementType() == EvdeFen.Sql.StatementType.SELECT);
 
@@ -402,7 +402,7 @@ namespace GoogleSheets
         {
           // Writes that are not SELECTs scan the RowScanDepth setting, which defaults to 100 rows,
           // plus one more row for the header when there is one.
-          rowCount = ErrorContext.YD(dbf.GetEntry("RowScanDepth"), 100);
+          rowCount = ErrorContext.ToInt(dbf.GetEntry("RowScanDepth"), 100);
         }
 
         check = hasHeader;
@@ -495,7 +495,7 @@ namespace GoogleSheets
     {
       // The sheet name is put in single quotes so names containing spaces still work in A1
       // notation, for example 'My Sheet'!A1:C5.
-      string reference = "'" + ErrorContext.fV(GetSheetName()) + "'!" + ErrorContext.fV(GetRange().ToA1Notation());
+      string reference = "'" + ErrorContext.UrlEncode(GetSheetName()) + "'!" + ErrorContext.UrlEncode(GetRange().ToA1Notation());
       return reference;
     }
 
@@ -508,7 +508,7 @@ namespace GoogleSheets
       EvdeFen.Sql.ColumnInfo column = dbg.R(columnName);
       // The stored ordinal is 1-based, so ordinal 3 becomes index 2. Without a stored value, the
       // schema position plus 1, minus 1, gives the schema position itself.
-      int ordinal = ErrorContext.YD(column.GetExtraInfo("other:ordinal"), column.GetOrdinal() + 1) - 1;
+      int ordinal = ErrorContext.ToInt(column.GetExtraInfo("other:ordinal"), column.GetOrdinal() + 1) - 1;
 
       if (ordinal == -1)
       {
@@ -516,7 +516,7 @@ namespace GoogleSheets
         {
           // In COLUMNS orientation, everything after the first character of the column name is
           // parsed as a number.
-          ordinal = ErrorContext.YD(StringHelper.SubstringFrom(columnName, 1), -1);
+          ordinal = ErrorContext.ToInt(StringHelper.SubstringFrom(columnName, 1), -1);
         }
         else
         {
@@ -540,11 +540,11 @@ namespace GoogleSheets
     {
       string orientation = dbf.GetEntry("Orientation");
 
-      bool check = ErrorContext.Ys(dbf.GetEntry("AutoAdjustRange"), false);
+      bool check = ErrorContext.ToBool(dbf.GetEntry("AutoAdjustRange"), false);
 
       if (check)
       {
-        int rowId = ErrorContext.YD(row.GetEntry("id"), 0);
+        int rowId = ErrorContext.ToInt(row.GetEntry("id"), 0);
         int columnIndex = GetColumnOrdinal(columnName);
 
         // Columns and rows swap roles in COLUMNS orientation. Sizes reported as -1 (unknown) never

@@ -100,8 +100,8 @@ namespace GoogleSheets {
 					RequestParameters extra = new RequestParameters();
 					foreach (string key in row.GetNames()) if (key.IndexOf(':') > 0) extra.Add(key, row.GetEntry(key));
 					list.Add(ColumnFactory.Create(connection.GetCatalogName(), connection.GetSchemaName(), table, row.GetEntry("ColumnName"), ErrorContext.YI(row.GetEntry("ColumnSize"), "-1"),
-						ErrorContext.YD(row.GetEntry("Ordinal"), list.Count + 1) - 1, ErrorContext.YI(row.GetEntry("DataTypeName"), "string"), ErrorContext.Ys(row.GetEntry("IsKey"), false), true, null,
-						row.GetEntry("Description"), null, null, ErrorContext.Ys(row.GetEntry("IsReadOnly"), false), extra, false));
+						ErrorContext.ToInt(row.GetEntry("Ordinal"), list.Count + 1) - 1, ErrorContext.YI(row.GetEntry("DataTypeName"), "string"), ErrorContext.ToBool(row.GetEntry("IsKey"), false), true, null,
+						row.GetEntry("Description"), null, null, ErrorContext.ToBool(row.GetEntry("IsReadOnly"), false), extra, false));
 				}
 				result = list.ToArray();
 			}
@@ -129,7 +129,7 @@ namespace GoogleSheets {
 				if (!StringHelper.EqualsIgnoreCase(row.GetEntry("info:type"), "input")) continue;
 				string type = ErrorContext.YI(row.GetEntry("info:datatype"), "string");
 				list.Add(new SpParameterInfo(list.Count + 1, null, connection.GetCatalogName(), connection.GetSchemaName(), procedure, row.GetEntry("info:name"), 1,
-					ColumnFactory.DataType(type), 2000, 0, true, ErrorContext.Ys(row.GetEntry("info:required"), false), type, row.GetEntry("info:description"), null));
+					ColumnFactory.DataType(type), 2000, 0, true, ErrorContext.ToBool(row.GetEntry("info:required"), false), type, row.GetEntry("info:description"), null));
 			}
 			return list.ToArray();
 		}
@@ -178,7 +178,7 @@ namespace GoogleSheets {
 			if (query.GetStatementType() != StatementType.SELECT) {
 				connection.SetLastBatch(new BatchInfo(query.GetStatement().GetTable(), rows, null, query));
 				long affected = 0;
-				foreach (Item row in rows) if (row.GetEntry("@affectedrows") != null) affected += ErrorContext.YD(row.GetEntry("@affectedrows"), 0);
+				foreach (Item row in rows) if (row.GetEntry("@affectedrows") != null) affected += ErrorContext.ToInt(row.GetEntry("@affectedrows"), 0);
 				return new RowCountResultSet(kept > 0 ? kept : affected);
 			}
 			return new RowResultSet(GetColumns(null, null, table), rows);
@@ -333,8 +333,8 @@ namespace GoogleSheets {
 				RequestParameters extra = new RequestParameters();
 				foreach (string key in row.GetNames()) if (key.StartsWith("other:", StringComparison.OrdinalIgnoreCase)) extra.Add(key, row.GetEntry(key));
 				list.Add(ColumnFactory.Create(connection.GetCatalogName(), connection.GetSchemaName(), table, row.GetEntry("info:name"), ErrorContext.YI(row.GetEntry("info:columnsize"), "-1"), list.Count,
-					ErrorContext.YI(row.GetEntry("info:datatype"), "string"), ErrorContext.Ys(row.GetEntry("info:iskey"), false), true, null, row.GetEntry("info:description"), null, null,
-					ErrorContext.Ys(row.GetEntry("info:isreadonly"), false), extra, false));
+					ErrorContext.YI(row.GetEntry("info:datatype"), "string"), ErrorContext.ToBool(row.GetEntry("info:iskey"), false), true, null, row.GetEntry("info:description"), null, null,
+					ErrorContext.ToBool(row.GetEntry("info:isreadonly"), false), extra, false));
 			}
 			return list.ToArray();
 		}
@@ -427,7 +427,7 @@ namespace GoogleSheets {
 			if (text == null) return null;
 			try {
 				switch (dataType) {
-					case ColumnInfo.DATA_TYPE_BOOLEAN: return ErrorContext.Ys(text, false);
+					case ColumnInfo.DATA_TYPE_BOOLEAN: return ErrorContext.ToBool(text, false);
 					case ColumnInfo.DATA_TYPE_INTEGER: return int.Parse(text, NumberStyles.Any, CultureInfo.InvariantCulture);
 					case ColumnInfo.DATA_TYPE_BIGINT: return long.Parse(text, NumberStyles.Any, CultureInfo.InvariantCulture);
 					case ColumnInfo.DATA_TYPE_DOUBLE: return double.Parse(text, NumberStyles.Any, CultureInfo.InvariantCulture);

@@ -35,7 +35,7 @@ namespace GoogleSheets {
 				}
 				index++;
 			}
-			dbh = "https://sheets.googleapis.com/v4/spreadsheets/" + GetSpreadsheetId() + "/values/" + ErrorContext.fV("'" + GetSheetName() + "'!" + Range.ToA1Notation()) + ":append?" + SheetsConnection.BuildWriteQueryString(dbf);
+			dbh = "https://sheets.googleapis.com/v4/spreadsheets/" + GetSpreadsheetId() + "/values/" + ErrorContext.UrlEncode("'" + GetSheetName() + "'!" + Range.ToA1Notation()) + ":append?" + SheetsConnection.BuildWriteQueryString(dbf);
 			dbf.AddEntry("postdata", batch.ToString());
 			dbf.AddEntry("header", "false");
 			J = "POST";

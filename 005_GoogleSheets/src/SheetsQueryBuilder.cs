@@ -328,7 +328,7 @@ namespace GoogleSheets
       bool added = true;
 
       //Filterable set- lets see whether we can translate this or not.
-      bool filterable = ErrorContext.Ys(left.F.GetExtraInfo("other:filterable"), false) && SqlApiHelpers.ContainsComparison(left.F.GetExtraInfo("other:supportedoperators"), comparison);
+      bool filterable = ErrorContext.ToBool(left.F.GetExtraInfo("other:filterable"), false) && SqlApiHelpers.ContainsComparison(left.F.GetExtraInfo("other:supportedoperators"), comparison);
 
       if (!filterable || negated)
       {
@@ -370,7 +370,7 @@ namespace GoogleSheets
       SqlApiHelpers.ApplyColumnInfo((EvdeFen.Sql.SqlGeneralColumn)(parameters.Get(0)), column, this.Schema, "other:filtername");
       SqlApiHelpers.ApplyValueFilter((EvdeFen.Sql.SqlValueExpression)(parameters.Get(1)), value);
 
-      bool expected = ErrorContext.Ys((string)((EvdeFen.Sql.SqlValueExpression)(criteria.GetRight())).GetParameterValue(), true);
+      bool expected = ErrorContext.ToBool((string)((EvdeFen.Sql.SqlValueExpression)(criteria.GetRight())).GetParameterValue(), true);
 
       // A CONTAINS compared to false is treated as negated. When no value is given, it defaults to
       // true.
@@ -455,7 +455,7 @@ namespace GoogleSheets
       int index;
       for (index = 0; index < count; index++)
       {
-        string pair = entries.ItemAt(index).GetKey() + "=" + ErrorContext.fV(entries.ItemAt(index).GetValue());
+        string pair = entries.ItemAt(index).GetKey() + "=" + ErrorContext.UrlEncode(entries.ItemAt(index).GetValue());
         builder.bH(index == (count - 1) ? pair : pair + "&");
       }
 

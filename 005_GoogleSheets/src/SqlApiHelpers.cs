@@ -1759,7 +1759,7 @@ namespace GoogleSheets
 				{
 					// If the IsPseudoColumn extra info cannot be read, the exception is dropped
 					// and the column is treated as an ordinary column.
-					flag = ErrorContext.Ys(columnInfo.GetExtraInfo("IsPseudoColumn"), false);
+					flag = ErrorContext.ToBool(columnInfo.GetExtraInfo("IsPseudoColumn"), false);
 				}
 				catch (Exception)
 				{
@@ -2199,7 +2199,7 @@ namespace GoogleSheets
 				ColumnInfo columnInfo = array[i];
 				string columnName = columnInfo.GetColumnName();
 				string text = input.GetEntry(columnName);
-				bool flag = ErrorContext.Ys(columnInfo.GetExtraInfo(extraInfoName), false) && !ErrorContext.fY(text);
+				bool flag = ErrorContext.ToBool(columnInfo.GetExtraInfo(extraInfoName), false) && !ErrorContext.fY(text);
 				if (flag)
 				{
 					columnIndexes.p(columnName.ToLower(), num);
@@ -2238,7 +2238,7 @@ namespace GoogleSheets
 				row.AddEntry("ErrorMessage", result.GetEntry("ErrorMessage"));
 				row.AddEntry("ErrorStatusCode", result.GetEntry("ErrorStatusCode"));
 				row.AddEntry("ErrorDescription", result.GetEntry("ErrorDescription"));
-				row.AddEntry("Success", ErrorContext.fx(ErrorContext.Ys(result.GetEntry("Success"), false)));
+				row.AddEntry("Success", ErrorContext.fx(ErrorContext.ToBool(result.GetEntry("Success"), false)));
 				ColumnInfo[] array = columns;
 				for (int j = 0; j < array.Length; j++)
 				{

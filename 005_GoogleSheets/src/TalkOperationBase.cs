@@ -22,7 +22,7 @@ namespace GoogleSheets
             session.r(TalkOperationBase.TalkPort);
             session.t(0);
             // timeout defaults to 60 seconds when the input is not given.
-            session.v(ErrorContext.YD(context.GetInput("timeout"), 60));
+            session.v(ErrorContext.ToInt(context.GetInput("timeout"), 60));
 
             flag = ErrorContext.fY(context.GetInput("domain"));
             if (!flag) {

@@ -39,9 +39,9 @@ namespace GoogleSheets
                 cells.Add(cell);
 
                 // Work out the maximum row number
-                if (maxRow < ErrorContext.YD(context.GetInput("row", i), 0))
+                if (maxRow < ErrorContext.ToInt(context.GetInput("row", i), 0))
                 {
-                    maxRow = ErrorContext.YD(context.GetInput("row", i), 0);
+                    maxRow = ErrorContext.ToInt(context.GetInput("row", i), 0);
                 }
             }
 
@@ -91,7 +91,7 @@ namespace GoogleSheets
             }
 
             // Test if the worksheet needs to be expanded
-            if (this.RowCount != null && this.ColumnCount != null && EditUrl != null && maxRow > ErrorContext.YD(this.RowCount, 0))
+            if (this.RowCount != null && this.ColumnCount != null && EditUrl != null && maxRow > ErrorContext.ToInt(this.RowCount, 0))
             {
                 try
                 {

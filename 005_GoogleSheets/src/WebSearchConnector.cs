@@ -30,14 +30,14 @@ namespace GoogleSheets
 			//Build the query string for the web service to search.
 			TextBuilder url = new TextBuilder();
 			url.bH("http://ajax.googleapis.com/ajax/services/search/web?");
-			url.bH("v=1.0&q=" + ErrorContext.fV(context.GetInput("search")));
+			url.bH("v=1.0&q=" + ErrorContext.UrlEncode(context.GetInput("search")));
 			// The results size is lowercased and appended without URL encoding.
 			url.bH("&rsz=" + context.GetInput("results").ToLower());
 			string start = context.GetInput("start");
 			flag = ErrorContext.fY(start);
 			if (!flag)
 			{
-				url.bH("&start=" + ErrorContext.fV(start));
+				url.bH("&start=" + ErrorContext.UrlEncode(start));
 			}
 			string safeSearch = context.GetInput("safesearch");
 			flag = ErrorContext.fY(safeSearch);
@@ -49,7 +49,7 @@ namespace GoogleSheets
 			flag = ErrorContext.fY(context.GetInput("apikey"));
 			if (!flag)
 			{
-				url.bH("&key=" + ErrorContext.fV(apiKey));
+				url.bH("&key=" + ErrorContext.UrlEncode(apiKey));
 			}
 			settings.bJ(url.ToString());
 			HttpRequest request = new HttpRequest(settings);

@@ -36,10 +36,10 @@ namespace GoogleSheets {
 
 		public void SetConnectionProperty(string name, string value) { properties[ErrorContext.SpacelessNormalize(name)] = value; }
 
-		public int GetConnectionPropertyAsInt(string name, int defaultValue) { return ErrorContext.YD(GetConnectionProperty(name), defaultValue); }
+		public int GetConnectionPropertyAsInt(string name, int defaultValue) { return ErrorContext.ToInt(GetConnectionProperty(name), defaultValue); }
 
 		/// <summary>A setting as a flag ("true"/"false"), or the default.</summary>
-		public bool xx(string name, bool defaultValue) { return ErrorContext.Ys(GetConnectionProperty(name), defaultValue); }
+		public bool xx(string name, bool defaultValue) { return ErrorContext.ToBool(GetConnectionProperty(name), defaultValue); }
 
 		/// <summary>The names of the settings, in order.</summary>
 		public ExpressionList<string> ListConnectionPropertyNames() {

@@ -116,7 +116,7 @@ namespace GoogleSheets {
 
 		private T As<T>(int ordinal) { return (T)Convert.ChangeType(GetValue(ordinal), typeof(T), CultureInfo.InvariantCulture); }
 
-		public override bool GetBoolean(int ordinal) { object v = GetValue(ordinal); return v is bool ? (bool)v : ErrorContext.Ys(Convert.ToString(v, CultureInfo.InvariantCulture), false); }
+		public override bool GetBoolean(int ordinal) { object v = GetValue(ordinal); return v is bool ? (bool)v : ErrorContext.ToBool(Convert.ToString(v, CultureInfo.InvariantCulture), false); }
 		public override byte GetByte(int ordinal) { return As<byte>(ordinal); }
 		public override char GetChar(int ordinal) { object v = GetValue(ordinal); return v is string ? ((string)v)[0] : As<char>(ordinal); }
 		public override DateTime GetDateTime(int ordinal) { object v = GetValue(ordinal); return v is DateTime ? (DateTime)v : DateTime.Parse(Convert.ToString(v, CultureInfo.InvariantCulture), CultureInfo.InvariantCulture); }

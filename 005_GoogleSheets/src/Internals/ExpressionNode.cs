@@ -127,7 +127,7 @@ namespace GoogleSheets {
 			protected internal override object Evaluate(string[] args) {
 				string value = text;
 				if (!isText && text.StartsWith("@")) {
-					int index = ErrorContext.YD(text.Substring(1), 0);
+					int index = ErrorContext.ToInt(text.Substring(1), 0);
 					if (index < 1 || args == null || index > args.Length) throw new ParameterMissingException("No value for " + text + ".");
 					value = args[index - 1];
 				} else if (isText) {

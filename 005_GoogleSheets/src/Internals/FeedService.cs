@@ -53,9 +53,9 @@ namespace GoogleSheets {
 		protected internal string GetAuthToken(IRequestContext context, string service) {
 			string token = context.GetInput("authtoken");
 			string key = "authtoken:" + service;
-			if (ErrorContext.fY(token) && (useSharedAuth || ErrorContext.Ys(context.GetInput("shareauthtoken"), false))) token = context.GetObject(key) as string;
+			if (ErrorContext.fY(token) && (useSharedAuth || ErrorContext.ToBool(context.GetInput("shareauthtoken"), false))) token = context.GetObject(key) as string;
 			if (ErrorContext.fY(token)) throw new ParameterMissingException("The authtoken must be specified.");
-			if (useSharedAuth || ErrorContext.Ys(context.GetInput("shareauthtoken"), false)) context.SetObject(key, token);
+			if (useSharedAuth || ErrorContext.ToBool(context.GetInput("shareauthtoken"), false)) context.SetObject(key, token);
 			return token;
 		}
 

@@ -212,12 +212,12 @@ namespace GoogleSheets {
 		public string Rx(int x) { return SheetsHttp.Text(resources[x], "mimeType"); }
 		public string RS(int x) { return SheetsHttp.Text(resources[x], "createdTime"); }
 		public string Rl(int x) { return SheetsHttp.Text(resources[x], "modifiedTime"); }
-		public long RZ(int x) { return ErrorContext.YD(SheetsHttp.Text(resources[x], "size"), 0); }
+		public long RZ(int x) { return ErrorContext.ToInt(SheetsHttp.Text(resources[x], "size"), 0); }
 		public string Rq(int x) { return Owner(x, "displayName"); }
 		public string Ru(int x) { return Owner(x, "emailAddress"); }
-		public bool AY(int x) { return ErrorContext.Ys(SheetsHttp.Text(resources[x], "starred"), false); }
-		public bool AA(int x) { return ErrorContext.Ys(SheetsHttp.Text(resources[x], "trashed"), false); }
-		public bool Ae(int x) { return ErrorContext.Ys(SheetsHttp.Text(resources[x], "viewedByMe"), false); }
+		public bool AY(int x) { return ErrorContext.ToBool(SheetsHttp.Text(resources[x], "starred"), false); }
+		public bool AA(int x) { return ErrorContext.ToBool(SheetsHttp.Text(resources[x], "trashed"), false); }
+		public bool Ae(int x) { return ErrorContext.ToBool(SheetsHttp.Text(resources[x], "viewedByMe"), false); }
 		public string AR(int x) { return SheetsHttp.Text(resources[x], "teamDriveId"); }
 
 		public string Rm(int x) {
@@ -369,7 +369,7 @@ namespace GoogleSheets {
 				p.Id = SheetsHttp.Text(item, "id");
 				p.Role = Array.IndexOf(Roles, SheetsHttp.Text(item, "role"));
 				p.Type = Array.IndexOf(Types, SheetsHttp.Text(item, "type"));
-				p.AllowFileDiscovery = ErrorContext.Ys(SheetsHttp.Text(item, "allowFileDiscovery"), false);
+				p.AllowFileDiscovery = ErrorContext.ToBool(SheetsHttp.Text(item, "allowFileDiscovery"), false);
 				p.EmailAddress = SheetsHttp.Text(item, "emailAddress");
 				p.Domain = SheetsHttp.Text(item, "domain");
 				permissions.Add(p);
@@ -453,7 +453,7 @@ namespace GoogleSheets {
 		public int Ah(int x) {
 			int bits = 0;
 			for (int i = 0; i < Capabilities.Length; i++)
-				if (ErrorContext.Ys(SheetsHttp.Text(teamDrives[x], "capabilities", Capabilities[i]), false)) bits |= 1 << i;
+				if (ErrorContext.ToBool(SheetsHttp.Text(teamDrives[x], "capabilities", Capabilities[i]), false)) bits |= 1 << i;
 			return bits;
 		}
 

@@ -93,11 +93,11 @@ namespace GoogleSheets {
 		internal static HttpWebResponse Send(IRequestContext context) {
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(context.GetInput("url"));
 			request.Method = ErrorContext.YI(context.GetInput("requesttype"), "GET").ToUpperInvariant();
-			int timeout = ErrorContext.YD(context.GetInput("Timeout"), 0);
+			int timeout = ErrorContext.ToInt(context.GetInput("Timeout"), 0);
 			if (timeout > 0) request.Timeout = timeout * 1000;
 			if (!ErrorContext.fY(context.GetInput("authtoken"))) request.Headers[HttpRequestHeader.Authorization] = "Bearer " + context.GetInput("authtoken");
 			if (!ErrorContext.fY(context.GetInput("ProxyServer"))) {
-				WebProxy proxy = new WebProxy(context.GetInput("ProxyServer"), ErrorContext.YD(context.GetInput("ProxyPort"), 80));
+				WebProxy proxy = new WebProxy(context.GetInput("ProxyServer"), ErrorContext.ToInt(context.GetInput("ProxyPort"), 80));
 				if (!ErrorContext.fY(context.GetInput("ProxyUser"))) proxy.Credentials = new NetworkCredential(context.GetInput("ProxyUser"), context.GetInput("ProxyPassword"));
 				request.Proxy = proxy;
 			}

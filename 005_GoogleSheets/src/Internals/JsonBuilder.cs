@@ -96,7 +96,7 @@ namespace GoogleSheets {
 
 		private void WriteValue(TextBuilder builder) {
 			if (value == null) { builder.bH("null"); return; }
-			if (valueType == CategoryCatalog<CategoryKind>.y) builder.bH(ErrorContext.Ys(value, false) ? "true" : "false");
+			if (valueType == CategoryCatalog<CategoryKind>.y) builder.bH(ErrorContext.ToBool(value, false) ? "true" : "false");
 			else if (valueType == CategoryCatalog<CategoryKind>.a) builder.bH(value.Trim());
 			else builder.bH(ErrorContext.Yz(value, true));
 		}

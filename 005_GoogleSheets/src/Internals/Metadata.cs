@@ -61,8 +61,8 @@ namespace GoogleSheets {
 	internal static class ColumnFactory {
 		public static ColumnInfo Create(string catalog, string schema, string table, string name, string size, int ordinal, string typeName,
 			bool isKey, bool isNullable, string hidden, string description, string reference, string defaultValue, bool isReadonly, RequestParameters extra, bool isAutoIncrement) {
-			return new ColumnInfo(ordinal, null, catalog, schema, table, table, name, name, DataType(typeName), ErrorContext.YD(size, 0), 0, 0, typeName,
-				false, false, ErrorContext.Ys(hidden, false), isNullable, isReadonly, isKey, isAutoIncrement, description, reference, extra);
+			return new ColumnInfo(ordinal, null, catalog, schema, table, table, name, name, DataType(typeName), ErrorContext.ToInt(size, 0), 0, 0, typeName,
+				false, false, ErrorContext.ToBool(hidden, false), isNullable, isReadonly, isKey, isAutoIncrement, description, reference, extra);
 		}
 
 		public static ColumnInfo CreateWithExtraInfo(string catalog, string schema, string table, string name, string size, int ordinal, string typeName,

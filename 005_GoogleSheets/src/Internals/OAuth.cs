@@ -27,7 +27,7 @@ namespace GoogleSheets {
 			tokens.Code = ErrorContext.YI(context.GetInput("code"), context.GetInput("Verifier"));
 			tokens.RefreshToken = ErrorContext.YI(context.GetInput("refreshToken"), context.GetInput("OAuthRefreshToken"));
 			tokens.ProxyServer = context.GetInput("ProxyServer");
-			tokens.ProxyPort = ErrorContext.YD(context.GetInput("ProxyPort"), 80);
+			tokens.ProxyPort = ErrorContext.ToInt(context.GetInput("ProxyPort"), 80);
 			tokens.options.p("scope", ErrorContext.YI(context.GetInput("scope"), "https://www.googleapis.com/auth/spreadsheets https://www.googleapis.com/auth/drive"));
 			tokens.options.p("response_type", ErrorContext.YI(context.GetInput("response_type"), "CODE").ToLowerInvariant());
 			tokens.options.p("access_type", ErrorContext.YI(context.GetInput("access_type"), "OFFLINE").ToLowerInvariant());
@@ -99,7 +99,7 @@ namespace GoogleSheets {
 			}
 			tokens.AccessToken = Field(response, "access_token");
 			tokens.RefreshToken = Field(response, "refresh_token") ?? tokens.RefreshToken;
-			tokens.ExpiresIn = ErrorContext.YD(Field(response, "expires_in"), 0);
+			tokens.ExpiresIn = ErrorContext.ToInt(Field(response, "expires_in"), 0);
 		}
 
 		/// <summary>Opens the authorization URL and waits for the code at the callback URL.</summary>

@@ -30,12 +30,11 @@ namespace GoogleSheets {
 		/// <summary>The text, or the default when it is null or empty.</summary>
 		public static string YI(string value, string defaultValue) { return string.IsNullOrEmpty(value) ? defaultValue : value; }
 
-		public static int YD(string value, int defaultValue) {
+		public static int ToInt(string value, int defaultValue) {
 			int result;
 			return value != null && int.TryParse(value.Trim(), NumberStyles.Integer, CultureInfo.InvariantCulture, out result) ? result : defaultValue;
 		}
-		public static int ToInt(string value, int defaultValue) { return YD(value, defaultValue); }
-		public static int ToInt(string value) { return YD(value, 0); }
+		public static int ToInt(string value) { return ToInt(value, 0); }
 		public static int PM(string value) { return int.Parse(value.Trim(), NumberStyles.Integer, CultureInfo.InvariantCulture); }
 
 		public static double YU(string value, double defaultValue) {
@@ -44,17 +43,16 @@ namespace GoogleSheets {
 		}
 
 		/// <summary>"true"/"false" (any case) as a flag; anything else gives the default.</summary>
-		public static bool Ys(string value, bool defaultValue) {
+		public static bool ToBool(string value, bool defaultValue) {
 			if (value == null) return defaultValue;
 			string text = value.Trim();
 			if (text.Equals("true", StringComparison.OrdinalIgnoreCase)) return true;
 			if (text.Equals("false", StringComparison.OrdinalIgnoreCase)) return false;
 			return defaultValue;
 		}
-		public static bool ToBool(string value, bool defaultValue) { return Ys(value, defaultValue); }
 		public static bool ToBoolean(object value, bool defaultValue) {
 			if (value is bool) return (bool)value;
-			return Ys(value == null ? null : Convert.ToString(value, CultureInfo.InvariantCulture), defaultValue);
+			return ToBool(value == null ? null : Convert.ToString(value, CultureInfo.InvariantCulture), defaultValue);
 		}
 
 		/// <summary>The bytes of a text in an encoding (KL) and the text of bytes in one (h).</summary>
@@ -72,8 +70,7 @@ namespace GoogleSheets {
 		public static string GetMessage(Exception e) { return ar(e); }
 
 		/// <summary>Escapes text for a URL part (spaces as %20).</summary>
-		public static string fV(string value) { return value == null ? null : Uri.EscapeDataString(value); }
-		public static string UrlEncode(string value) { return fV(value); }
+		public static string UrlEncode(string value) { return value == null ? null : Uri.EscapeDataString(value); }
 		public static string UrlDecode(string value) { return value == null ? null : Uri.UnescapeDataString(value.Replace('+', ' ')); }
 
 		/// <summary>Escapes the characters that XML reserves.</summary>
@@ -334,7 +331,7 @@ namespace GoogleSheets {
 			string v = value.Trim();
 			return v.Equals("true", StringComparison.OrdinalIgnoreCase) || v.Equals("yes", StringComparison.OrdinalIgnoreCase) || v == "1" || v.Equals("on", StringComparison.OrdinalIgnoreCase);
 		}
-		public static int ToInt(string value) { return ErrorContext.YD(value, 0); }
+		public static int ToInt(string value) { return ErrorContext.ToInt(value, 0); }
 		/// <summary>A whole number as long; throws when the text is none.</summary>
 		public static long ToLong(string value) { return long.Parse(value.Trim(), System.Globalization.CultureInfo.InvariantCulture); }
 	}

@@ -50,7 +50,7 @@ namespace GoogleSheets {
 		public string GetName() { return name; }
 		public string GetString() { return value ?? ""; }
 		public bool GetBool() { return BoolParser.IsTrue(value); }
-		public int GetInt() { return ErrorContext.YD(value, 0); }
+		public int GetInt() { return ErrorContext.ToInt(value, 0); }
 		/// <summary>The crypto component's names: p IsName, O IsGet, I the text, L the flag, C the number, F the long number.</summary>
 		public bool p(string other) { return IsName(other); }
 		public bool O() { return IsGet(); }

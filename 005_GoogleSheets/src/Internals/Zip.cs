@@ -242,7 +242,7 @@ namespace GoogleSheets {
 		public bool C(string name) { return string.Equals(Name, name, StringComparison.OrdinalIgnoreCase); }
 		public bool s() { return value == null; }
 		public string E() { return value ?? ""; }
-		public bool m() { return ErrorContext.Ys(value, false); }
+		public bool m() { return ErrorContext.ToBool(value, false); }
 		public int R() { return int.Parse(value.Trim(), CultureInfo.InvariantCulture); }
 		public long I() { return long.Parse(value.Trim(), CultureInfo.InvariantCulture); }
 		public int F() { return index; }
