@@ -93,7 +93,7 @@ namespace GoogleSheets {
           return new Regex(rightText).Match(leftText).Success ? 1 : 0;
         case OpAnd:
           try {
-            // Each side is read as a boolean through Ys. If that throws, a side counts as false
+            // Each side is read as a boolean through ToBool. If that throws, a side counts as false
             // when fY says it is empty.
             return (!ErrorContext.ToBool(leftText, false) || !ErrorContext.ToBool(rightText, false)) ? 0 : 1;
           } catch (Exception) {

@@ -46,7 +46,7 @@ namespace GoogleSheets {
       string ofmt = null;
       string ifmt = null;
       if(toks != null){
-        // Blank tokens fall back to the defaults through YI and YD, so an empty interval still
+        // Blank tokens fall back to the defaults through YI and ToInt, so an empty interval still
         // means Minute.
         if(toks.Length > 0){ type = ErrorContext.YI(toks[0], "Minute"); }
         if(toks.Length > 1){ interval = ErrorContext.ToInt(toks[1], 1); }

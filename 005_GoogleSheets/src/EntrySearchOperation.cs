@@ -15,7 +15,7 @@ namespace GoogleSheets
 			string authToken = this.GetAuthToken(context, context.GetInput("service"));
 			string url = context.GetInput("url");
 			string response = null;
-			// The query is passed through fV before being appended. With no query the URL ends in
+			// The query is passed through UrlEncode before being appended. With no query the URL ends in
 			// a bare "?".
 			string query = (ErrorContext.fY(context.GetInput("query")) ? "" : ErrorContext.UrlEncode(context.GetInput("query")));
 			try
