@@ -13,7 +13,7 @@ namespace GoogleSheets {
 			// Default page size here is 1000, unlike 500 in the paged base.
 			iteratorPageSize=ErrorContext.ToInt(dbf.GetEntry("PageSize"),1000);
 			StateStore store=(StateStore)(object)P.GetObject("StateStore");
-			iterator=(IteratorState)(object)store.ar("ITERATOR");
+			iterator=(IteratorState)(object)store.Get("ITERATOR");
 			// Returns early when an iterator exists and a rows@next value is also set.
 			if(!(iterator==null||!ErrorContext.fY(P.GetInput("rows@next")))) {
 				return;
@@ -30,18 +30,18 @@ namespace GoogleSheets {
 				iterator.A=P.RunAsIterator(processor,dbf);
 				int timeout=ErrorContext.ToInt(P.GetInput("Timeout"),300);
 				// Timeout is never below 300, e.g. 120 becomes 300 and 600 stays 600.
-				iterator.A.bV(timeout>300?timeout:300);
+				iterator.A.SetTimeout(timeout>300?timeout:300);
 				// Buffer is five pages, e.g. 5000 rows for a page size of 1000.
-				iterator.A.ba(iteratorPageSize*5);
-				iterator.A.bY(1);
-				store.xJ("ITERATOR",iterator);
+				iterator.A.SetCapacity(iteratorPageSize*5);
+				iterator.A.SetThreads(1);
+				store.Set("ITERATOR",iterator);
 				IterateRows();
 			}
 		}
 
 		public virtual void IterateRows() {
-			for(int index=0;iterator.A.HV()&&index<iteratorPageSize;index+=1) {
-				iterator.A.bP(this.P);
+			for(int index=0;iterator.A.MoveNext()&&index<iteratorPageSize;index+=1) {
+				iterator.A.PushRow(this.P);
 			}
 		}
 	}

@@ -236,7 +236,7 @@ namespace GoogleSheets {
 			while (true) {
 				Item[] page = Run("MELMETRO.GOOGLESHEETSADOOPS." + name, Copy(input), query, store);
 				rows.AddRange(page);
-				if (name != "SELECT" || page.Length == 0 || store.ar("ITERATOR") == null) break;
+				if (name != "SELECT" || page.Length == 0 || store.Get("ITERATOR") == null) break;
 			}
 			return rows;
 		}

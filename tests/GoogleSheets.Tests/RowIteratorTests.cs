@@ -23,9 +23,9 @@ namespace GoogleSheets.Tests {
 			item.AddEntry("count", count);
 			if (fail) item.AddEntry("fail", "true");
 			RowIterator rows = context.RunAsIterator(new Numbers(), item);
-			rows.bV(5);
-			rows.ba(1);
-			rows.bY(1);
+			rows.SetTimeout(5);
+			rows.SetCapacity(1);
+			rows.SetThreads(1);
 			return rows;
 		}
 
@@ -33,7 +33,7 @@ namespace GoogleSheets.Tests {
 		public void RowsComeInOrderThroughASmallBuffer() {
 			RequestContext context = new RequestContext(new Item());
 			RowIterator rows = Start(context, "4", false);
-			while (rows.HV()) rows.bP(context);
+			while (rows.MoveNext()) rows.PushRow(context);
 			Item[] read = context.GetRows();
 			Assert.Equal(4, read.Length);
 			Assert.Equal("1", read[0].GetEntry("n"));
@@ -44,8 +44,8 @@ namespace GoogleSheets.Tests {
 		public void FailureOfTheOperationIsThrownAfterItsRows() {
 			RequestContext context = new RequestContext(new Item());
 			RowIterator rows = Start(context, "1", true);
-			Assert.True(rows.HV());
-			ApiException error = Assert.Throws<ApiException>(() => rows.HV());
+			Assert.True(rows.MoveNext());
+			ApiException error = Assert.Throws<ApiException>(() => rows.MoveNext());
 			Assert.Equal("500", error.GetCode());
 		}
 	}

@@ -5,11 +5,11 @@ using System.Threading;
 
 namespace GoogleSheets {
 	/// <summary>
-	/// The rows of an operation read one at a time while it runs (IRequestContext.RunAsIterator): bV sets how
-	/// many seconds to wait for a row, ba how many rows may wait in the buffer, bY how many
-	/// background threads run the operation (0 runs it at once, in the caller's thread). HV starts
-	/// the run on its first call and tells whether another row came; bP pushes that row as the
-	/// output row of a context. A failure of the operation is thrown by HV.
+	/// The rows of an operation read one at a time while it runs (IRequestContext.RunAsIterator): SetTimeout sets how
+	/// many seconds to wait for a row, SetCapacity how many rows may wait in the buffer, SetThreads how many
+	/// background threads run the operation (0 runs it at once, in the caller's thread). MoveNext starts
+	/// the run on its first call and tells whether another row came; PushRow pushes that row as the
+	/// output row of a context. A failure of the operation is thrown by MoveNext.
 	/// </summary>
 	internal sealed class RowIterator : IRowSource {
 		private readonly Action<object> run;
@@ -22,13 +22,13 @@ namespace GoogleSheets {
 
 		public RowIterator(Action<object> run) { this.run = run; }
 
-		public void bV(int seconds) { timeout = seconds; }
-		public void ba(int rows) { capacity = rows; }
-		public void bY(int count) { threads = count; }
+		public void SetTimeout(int seconds) { timeout = seconds; }
+		public void SetCapacity(int rows) { capacity = rows; }
+		public void SetThreads(int count) { threads = count; }
 
 		public void ProcessRow(Item row) { buffer.Add(row); }
 
-		public bool HV() {
+		public bool MoveNext() {
 			if (buffer == null) Start();
 			if (buffer.TryTake(out row, timeout * 1000)) return true;
 			if (failure != null) throw failure;
@@ -36,7 +36,7 @@ namespace GoogleSheets {
 			return false;
 		}
 
-		public void bP(IRequestContext context) {
+		public void PushRow(IRequestContext context) {
 			ConnectionHelpers.CopyParameters(row, context.GetOutputItem());
 			context.PushOutput();
 		}
@@ -68,11 +68,11 @@ namespace GoogleSheets {
 		public RowIterator A;
 	}
 
-	/// <summary>What a connection keeps between calls, by name (the run's object "StateStore"): ar reads, xJ stores.</summary>
+	/// <summary>What a connection keeps between calls, by name (the run's object "StateStore"): Get reads, Set stores.</summary>
 	internal sealed class StateStore {
 		private readonly Hashtable values = Hashtable.Synchronized(new Hashtable(StringComparer.OrdinalIgnoreCase));
 
-		public object ar(string name) { return values[name]; }
-		public void xJ(string name, object value) { values[name] = value; }
+		public object Get(string name) { return values[name]; }
+		public void Set(string name, object value) { values[name] = value; }
 	}
 }
