@@ -27,21 +27,21 @@ namespace GoogleSheets {
 				}
 				iterator=new IteratorState();
 				P.SetObject("OpSettings",((OperationContext)this).s);
-				iterator.A=P.RunAsIterator(processor,dbf);
+				iterator.Rows=P.RunAsIterator(processor,dbf);
 				int timeout=ErrorContext.ToInt(P.GetInput("Timeout"),300);
 				// Timeout is never below 300, e.g. 120 becomes 300 and 600 stays 600.
-				iterator.A.SetTimeout(timeout>300?timeout:300);
+				iterator.Rows.SetTimeout(timeout>300?timeout:300);
 				// Buffer is five pages, e.g. 5000 rows for a page size of 1000.
-				iterator.A.SetCapacity(iteratorPageSize*5);
-				iterator.A.SetThreads(1);
+				iterator.Rows.SetCapacity(iteratorPageSize*5);
+				iterator.Rows.SetThreads(1);
 				store.Set("ITERATOR",iterator);
 				IterateRows();
 			}
 		}
 
 		public virtual void IterateRows() {
-			for(int index=0;iterator.A.MoveNext()&&index<iteratorPageSize;index+=1) {
-				iterator.A.PushRow(this.P);
+			for(int index=0;iterator.Rows.MoveNext()&&index<iteratorPageSize;index+=1) {
+				iterator.Rows.PushRow(this.P);
 			}
 		}
 	}

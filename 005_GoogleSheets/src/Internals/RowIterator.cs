@@ -63,9 +63,9 @@ namespace GoogleSheets {
 		}
 	}
 
-	/// <summary>A read that goes on over several calls: the rows of its operation (A).</summary>
+	/// <summary>A read that goes on over several calls: the rows of its operation (Rows).</summary>
 	internal sealed class IteratorState {
-		public RowIterator A;
+		public RowIterator Rows;
 	}
 
 	/// <summary>What a connection keeps between calls, by name (the run's object "StateStore"): Get reads, Set stores.</summary>
