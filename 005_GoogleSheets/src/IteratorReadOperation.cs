@@ -12,8 +12,8 @@ namespace GoogleSheets {
 		public override void Send() {
 			// Default page size here is 1000, unlike 500 in the paged base.
 			iteratorPageSize=ErrorContext.ToInt(dbf.GetEntry("PageSize"),1000);
-			StateStore store=(StateStore)(object)P.GetObject("StateStore");
-			iterator=(IteratorState)(object)store.Get("ITERATOR");
+			StateStore store=(StateStore)P.GetObject("StateStore");
+			iterator=(IteratorState)store.Get("ITERATOR");
 			// Returns early when an iterator exists and a rows@next value is also set.
 			if(!(iterator==null||!ErrorContext.fY(P.GetInput("rows@next")))) {
 				return;

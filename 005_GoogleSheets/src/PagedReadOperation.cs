@@ -26,7 +26,7 @@ namespace GoogleSheets {
 			N="/";
 			J="get";
 			nextPageToken=dbf.GetEntry("rows@next");
-			pageProvider=(PageProvider)(object)context.GetObject("PageProvider");
+			pageProvider=(PageProvider)context.GetObject("PageProvider");
 			// Page size defaults to 500 when unset or unparsable.
 			defaultPageSize=pageSize=ErrorContext.ToInt(dbf.GetEntry("PageSize"),500);
 			// Client paging needs both the connection setting and subclass support.
