@@ -18,11 +18,11 @@ namespace GoogleSheets {
     public void Configure(IRequestContext context) {
       // Initialize the HTTP object
       Connection = new HttpConnection();
-      Connection.R(this);
+      Connection.SetEventSink(this);
       Config = context;
 
       // Set Http properties
-      Connection.AT("UserAgent=EvdeFen Data Provider Engine - www.evdefen.com - Accepts: gzip");
+      Connection.Config("UserAgent=EvdeFen Data Provider Engine - www.evdefen.com - Accepts: gzip");
 
       itemIndex = 0;
 
@@ -49,82 +49,82 @@ namespace GoogleSheets {
       } else {
         throw DriveException.Create("Google Drive Exception", "You must supply the OAuthAccessToken.");
       }
-      Connection.A("Bearer " + AccessToken);
+      Connection.SetAuthorization("Bearer " + AccessToken);
 
       if(ErrorContext.YP(Config.GetInput("OfflineTestsTcl"), "true")) {
-        Connection.AT("HostName=http://127.0.0.1:" + Config.GetInput("RandomTclServerPort"));
+        Connection.Config("HostName=http://127.0.0.1:" + Config.GetInput("RandomTclServerPort"));
       }
 
       // Set the http timeout from the timeout property
       int n = BoolParser.ToInt(Config.GetInput("timeout"));
-      if(n > 0) { Connection.Ak(n); }
+      if(n > 0) { Connection.SetTimeout(n); }
 
       // Detect proxy settings, if indicated
       if(ErrorContext.YP(Config.GetInput("proxy_auto"), "true")) {
-        Connection.AT("RaiseProxyReadErrors=false");
-        Connection.Rv(true);
+        Connection.Config("RaiseProxyReadErrors=false");
+        Connection.SetProxyAutoDetect(true);
       }
 
       // Set the proxy if indicated...
       if(!ErrorContext.fY(Config.GetInput("proxy_server")) && !Config.GetInput("proxy_auto").Equals("true")) {
-        Connection.Rk(Config.GetInput("proxy_server"));
+        Connection.SetProxyServer(Config.GetInput("proxy_server"));
         if(!ErrorContext.fY(Config.GetInput("proxy_port"))) {
-          Connection.RC(ErrorContext.ToInt(Config.GetInput("proxy_port"), 0));
+          Connection.SetProxyPort(ErrorContext.ToInt(Config.GetInput("proxy_port"), 0));
         }
 
         // What kind of proxy authentication should we use?
         string authScheme = Config.GetInput("");
         if(!ErrorContext.fY(authScheme)) {
-          if(StringHelper.EqualsIgnoreCase(authScheme, "basic")) { Connection.Rh(0);
-          } else if(StringHelper.EqualsIgnoreCase(authScheme, "digest")) { Connection.Rh(1);
-          } else if(StringHelper.EqualsIgnoreCase(authScheme, "proprietary")) { Connection.Rh(2);
-          } else if(StringHelper.EqualsIgnoreCase(authScheme, "none")) { Connection.Rh(3);
-          } else if(StringHelper.EqualsIgnoreCase(authScheme, "ntlm")) { Connection.Rh(4);
+          if(StringHelper.EqualsIgnoreCase(authScheme, "basic")) { Connection.SetProxyAuthScheme(0);
+          } else if(StringHelper.EqualsIgnoreCase(authScheme, "digest")) { Connection.SetProxyAuthScheme(1);
+          } else if(StringHelper.EqualsIgnoreCase(authScheme, "proprietary")) { Connection.SetProxyAuthScheme(2);
+          } else if(StringHelper.EqualsIgnoreCase(authScheme, "none")) { Connection.SetProxyAuthScheme(3);
+          } else if(StringHelper.EqualsIgnoreCase(authScheme, "ntlm")) { Connection.SetProxyAuthScheme(4);
           }
         }
 
         // Specify proxy credentials if indicated
         if(!ErrorContext.fY(Config.GetInput("proxy_user"))) {
-          Connection.RT(Config.GetInput("proxy_user"));
+          Connection.SetProxyUser(Config.GetInput("proxy_user"));
         }
         if(!ErrorContext.fY(Config.GetInput("proxy_password"))) {
-          Connection.Rb(Config.GetInput("proxy_password"));
+          Connection.SetProxyPassword(Config.GetInput("proxy_password"));
         }
 
         // If a proxy authorization string was indicated, use that in the 
         // header instead of username/password.
         String proxyAuthorization = Config.GetInput("proxy_authtoken");
         if(!ErrorContext.fY(proxyAuthorization)) {
-          Connection.AT("ProxyAuthorization=" + proxyAuthorization);
+          Connection.Config("ProxyAuthorization=" + proxyAuthorization);
         }
 
         // What kind of SSL do we want to use?
         String sslType = Config.GetInput("proxy_ssltype");
-        if(StringHelper.EqualsIgnoreCase(sslType,"auto")) { Connection.RP(0);
-        } else if(StringHelper.EqualsIgnoreCase(sslType,"always")) { Connection.RP(1);
-        } else if(StringHelper.EqualsIgnoreCase(sslType,"never")) { Connection.RP(2);
-        } else if(StringHelper.EqualsIgnoreCase(sslType,"tunnel")) { Connection.RP(3);
+        if(StringHelper.EqualsIgnoreCase(sslType,"auto")) { Connection.SetProxySsl(0);
+        } else if(StringHelper.EqualsIgnoreCase(sslType,"always")) { Connection.SetProxySsl(1);
+        } else if(StringHelper.EqualsIgnoreCase(sslType,"never")) { Connection.SetProxySsl(2);
+        } else if(StringHelper.EqualsIgnoreCase(sslType,"tunnel")) { Connection.SetProxySsl(3);
         }
       }
 
       // Set a firewall, if indicated
       string firewallHost = Config.GetInput("firewall_server");
       if(!ErrorContext.fY(firewallHost)) {
-        Connection.u();
-        Connection.C(firewallHost);
-        Connection.j(BoolParser.ToInt(Config.GetInput("firewall_port")));
+        Connection.ResetFirewall();
+        Connection.SetFirewallHost(firewallHost);
+        Connection.SetFirewallPort(BoolParser.ToInt(Config.GetInput("firewall_port")));
 
         string firewallUser = Config.GetInput("firewall_user");
         if(!ErrorContext.fY(firewallUser)) {
-          Connection.g(firewallUser);
-          Connection.F(Config.GetInput("firewall_password"));
+          Connection.SetFirewallUser(firewallUser);
+          Connection.SetFirewallPassword(Config.GetInput("firewall_password"));
         }
 
         String firewallType = Config.GetInput("firewall_type");
-        if(StringHelper.EqualsIgnoreCase(firewallType,"none")) { Connection.v(0);
-        } else if(StringHelper.EqualsIgnoreCase(firewallType,"tunnel")) { Connection.v(1);
-        } else if(StringHelper.EqualsIgnoreCase(firewallType,"socks4")) { Connection.v(2);
-        } else if(StringHelper.EqualsIgnoreCase(firewallType,"socks5")) { Connection.v(3);
+        if(StringHelper.EqualsIgnoreCase(firewallType,"none")) { Connection.SetFirewallType(0);
+        } else if(StringHelper.EqualsIgnoreCase(firewallType,"tunnel")) { Connection.SetFirewallType(1);
+        } else if(StringHelper.EqualsIgnoreCase(firewallType,"socks4")) { Connection.SetFirewallType(2);
+        } else if(StringHelper.EqualsIgnoreCase(firewallType,"socks5")) { Connection.SetFirewallType(3);
         }
       }
 
@@ -132,12 +132,12 @@ namespace GoogleSheets {
       if(Config.GetInputCount("internalconfig") > 0) {
         int configCount = Config.GetInputItem().GetValueCount("internalconfig");
         for(int confx = 0; confx < configCount; confx++) {
-          Connection.AT(Config.GetInput("internalconfig", confx));
+          Connection.Config(Config.GetInput("internalconfig", confx));
         }
       }
 
       // Set whether or not we use keep-alive for HTTP connections.
-      Connection.AT("KeepAlive=" + Config.GetInput("UseHTTPKeepAlive"));
+      Connection.Config("KeepAlive=" + Config.GetInput("UseHTTPKeepAlive"));
     }
 
     /*********************************************************************************
@@ -146,7 +146,7 @@ namespace GoogleSheets {
     protected internal void LogRequest(string req) {
       // Indicate that this connection has a request/response stream 
       // that needs to get logged.
-      Connection.AT("TransferredRequest=On");
+      Connection.Config("TransferredRequest=On");
 
       String logfile = ErrorContext.YI(Config.GetInput("logfile"),"");
       if(!ErrorContext.fY(logfile)) {
@@ -159,20 +159,20 @@ namespace GoogleSheets {
       if(!ErrorContext.fY(logfile)) {
         LogWriter.ForFile(logfile).WriteFormat(2, 
           "[Response] {0}", 
-          Connection.AT("StatusLine")
+          Connection.Config("StatusLine")
           );
 
         TextBuilder t = new TextBuilder();
         t.bH("[Request]\r\n[HTTP Headers]\r\n");
-        t.bH(Connection.AT("SentHeaders"));
-        t.bH(Connection.AT("TransferredRequest"));
+        t.bH(Connection.Config("SentHeaders"));
+        t.bH(Connection.Config("TransferredRequest"));
         LogWriter.ForFile(logfile).WriteLine(3, t.ToString());
 
         t.F(0);
         t.bH("[Response]\r\n[HTTP Headers]\r\n")
-         .bH(Connection.AT("StatusLine")).bH("\r\n");
-        t.bH(Connection.AT("TransferredHeaders"));
-        t.bH(Connection.AT("TransferredData"));
+         .bH(Connection.Config("StatusLine")).bH("\r\n");
+        t.bH(Connection.Config("TransferredHeaders"));
+        t.bH(Connection.Config("TransferredData"));
         LogWriter.ForFile(logfile).WriteLine(3, t.ToString());
       }
     }
@@ -185,39 +185,39 @@ namespace GoogleSheets {
                          child_links = new TextBuilder();
 
       // Set values
-      string id = Connection.Rw(x);
-      bool folder = (Connection.AI(x) == 1);
+      string id = Connection.GetResourceId(x);
+      bool folder = (Connection.GetResourceFolderFlag(x) == 1);
       Config.AddOutput("Id",             id);
-      Config.AddOutput("Name",           Connection.RD(x));
-      Config.AddOutput("Description",    Connection.Rg(x));
-      Config.AddOutput("Extension",      Connection.RN(x));
-      Config.AddOutput("MIMEType",       Connection.Rx(x));
-      Config.AddOutput("CreatedTime",    Connection.RS(x));
-      Config.AddOutput("ModifiedTime",   Connection.Rl(x));
-      Config.AddOutput("Size",           ErrorContext.ff(Connection.RZ(x)));
-      Config.AddOutput("OwnerName",      Connection.Rq(x));
-      Config.AddOutput("OwnerEmail",     Connection.Ru(x));
+      Config.AddOutput("Name",           Connection.GetResourceName(x));
+      Config.AddOutput("Description",    Connection.GetResourceDescription(x));
+      Config.AddOutput("Extension",      Connection.GetResourceExtension(x));
+      Config.AddOutput("MIMEType",       Connection.GetResourceMimeType(x));
+      Config.AddOutput("CreatedTime",    Connection.GetResourceCreatedTime(x));
+      Config.AddOutput("ModifiedTime",   Connection.GetResourceModifiedTime(x));
+      Config.AddOutput("Size",           ErrorContext.ff(Connection.GetResourceSize(x)));
+      Config.AddOutput("OwnerName",      Connection.GetResourceOwnerName(x));
+      Config.AddOutput("OwnerEmail",     Connection.GetResourceOwnerEmail(x));
       Config.AddOutput("Folder",         folder ? "TRUE" : "FALSE");
-      Config.AddOutput("Starred",        ErrorContext.fx(Connection.AY(x)));
-      Config.AddOutput("Trashed",        ErrorContext.fx(Connection.AA(x)));
-      Config.AddOutput("Viewed",         ErrorContext.fx(Connection.Ae(x)));
-      Config.AddOutput("ParentIds",      Connection.Rm(x));
-      Config.AddOutput("TeamDriveId",    Connection.AR(x));
+      Config.AddOutput("Starred",        ErrorContext.fx(Connection.GetResourceStarred(x)));
+      Config.AddOutput("Trashed",        ErrorContext.fx(Connection.GetResourceTrashed(x)));
+      Config.AddOutput("Viewed",         ErrorContext.fx(Connection.GetResourceViewed(x)));
+      Config.AddOutput("ParentIds",      Connection.GetResourceParentIds(x));
+      Config.AddOutput("TeamDriveId",    Connection.GetResourceTeamDriveId(x));
 
       if(folder && 
          !ErrorContext.ToBool(Config.GetInput("skipChildren"), false)
       ) {
         while(true) {
-          Connection.g();
-          Connection.yU("q", "mimeType='" + Connection.Rx(x) + "'");
-          Connection.Ag(id);
+          Connection.ClearQueryValues();
+          Connection.AddQueryValue("q", "mimeType='" + Connection.GetResourceMimeType(x) + "'");
+          Connection.ListChildren(id);
 
-          for(int i = 0; i < Connection.R(); i++) {
-            child_ids.bH(i > 0 ? (";" + Connection.I(i)) : Connection.I(i));
-            child_links.bH(i > 0 ? (";" + Connection.h(i)) : Connection.h(i));
+          for(int i = 0; i < Connection.GetChildCount(); i++) {
+            child_ids.bH(i > 0 ? (";" + Connection.GetChildId(i)) : Connection.GetChildId(i));
+            child_links.bH(i > 0 ? (";" + Connection.GetChildLink(i)) : Connection.GetChildLink(i));
           }
 
-          string t = Connection.F();
+          string t = Connection.GetChildrenPageToken();
           if(ErrorContext.fY(t)) { break; }
         }
       }
@@ -244,7 +244,7 @@ namespace GoogleSheets {
         "User can share the team drive's files and folders."
       };
 
-      int u = Connection.Ah(x);
+      int u = Connection.GetTeamDriveCapabilities(x);
       String cap = ToBinary(u);
       TextBuilder capList = new TextBuilder();
       for(int i = cap.Length - 1; i >= 0; i--) {
@@ -255,10 +255,10 @@ namespace GoogleSheets {
           }
         }
       }
-      Config.AddOutput("Id",           Connection.Ab(x));
-      Config.AddOutput("Name",         Connection.AC(x));
+      Config.AddOutput("Id",           Connection.GetTeamDriveId(x));
+      Config.AddOutput("Name",         Connection.GetTeamDriveName(x));
       Config.AddOutput("Capabilities", capList.ToString());
-      Config.AddOutput("CreatedTime",  Connection.Av(x));
+      Config.AddOutput("CreatedTime",  Connection.GetTeamDriveCreatedTime(x));
     }
 
     /* Helper function to turn decimals into binary string format. */
@@ -341,20 +341,20 @@ namespace GoogleSheets {
     public void Execute(IRequestContext context) {
       Configure(context); // Initialize the session
 
-      Connection.y();
+      Connection.ClearPermissionItems();
 
       string role  = ErrorContext.YI(context.GetInput("Role"),"");
       if(StringHelper.EqualsIgnoreCase(role,"READER")) {
-        Connection.p(itemIndex, 0);
+        Connection.SetPermissionRole(itemIndex, 0);
       } else if(StringHelper.EqualsIgnoreCase(role,"WRITER")) {
-        Connection.p(itemIndex, 1);
+        Connection.SetPermissionRole(itemIndex, 1);
       } else if(StringHelper.EqualsIgnoreCase(role,"OWNER")) {
-        Connection.p(itemIndex, 2);
-        Connection.yU("transferOwnership", "true");
+        Connection.SetPermissionRole(itemIndex, 2);
+        Connection.AddQueryValue("transferOwnership", "true");
       } else if(StringHelper.EqualsIgnoreCase(role,"COMMENTER")) {
-        Connection.p(itemIndex, 3);
+        Connection.SetPermissionRole(itemIndex, 3);
       } else if(StringHelper.EqualsIgnoreCase(role,"ORGANIZER")) {
-        Connection.p(itemIndex, 4);
+        Connection.SetPermissionRole(itemIndex, 4);
       }
 
       bool discover = false;
@@ -364,33 +364,33 @@ namespace GoogleSheets {
 
       string ptype = ErrorContext.YI(context.GetInput("Type"), "");
       if(StringHelper.EqualsIgnoreCase(ptype,"USER")) {
-        Connection.v(itemIndex, 0);
+        Connection.SetPermissionType(itemIndex, 0);
       } else if(StringHelper.EqualsIgnoreCase(ptype,"GROUP")) {
-        Connection.v(itemIndex, 1);
+        Connection.SetPermissionType(itemIndex, 1);
       } else if(StringHelper.EqualsIgnoreCase(ptype,"DOMAIN")) {
-        Connection.v(itemIndex, 2);
-        Connection.y(itemIndex, discover);
+        Connection.SetPermissionType(itemIndex, 2);
+        Connection.SetPermissionAllowFileDiscovery(itemIndex, discover);
       } else if(StringHelper.EqualsIgnoreCase(ptype,"ANYONE")) {
-        Connection.v(itemIndex, 3);
-        Connection.y(itemIndex, discover);
+        Connection.SetPermissionType(itemIndex, 3);
+        Connection.SetPermissionAllowFileDiscovery(itemIndex, discover);
       }
 
       if(!ErrorContext.fY(context.GetInput("EmailAddress"))) {
-        Connection.L(itemIndex, context.GetInput("EmailAddress"));
+        Connection.SetPermissionEmail(itemIndex, context.GetInput("EmailAddress"));
       }
       if(!ErrorContext.fY(context.GetInput("Domain"))) {
-        Connection.d(itemIndex, context.GetInput("Domain"));
+        Connection.SetPermissionDomain(itemIndex, context.GetInput("Domain"));
       }
 
       String id = "";
       try {
         LogRequest("AddPermission");
-        Connection.E(itemIndex, 1);
-        Connection.Al(this.ResourceId);
+        Connection.SetPermissionAction(itemIndex, 1);
+        Connection.ApplyPermissions(this.ResourceId);
       } finally {
         this.LogResponse();
       }
-      id = Connection.RI(0);
+      id = Connection.GetPermissionId(0);
 
       if(!ErrorContext.fY(id)) {
         context.AddOutput("Success", "TRUE");
@@ -425,7 +425,7 @@ namespace GoogleSheets {
       String id = "";
       try {
         LogRequest("AddTeamDrive");
-        id = Connection.yT(context.GetInput("Name"), ErrorContext.t());
+        id = Connection.CreateTeamDrive(context.GetInput("Name"), ErrorContext.t());
       } finally {
         this.LogResponse();
       }
@@ -465,13 +465,13 @@ namespace GoogleSheets {
     public void Execute(IRequestContext context) {
       Configure(context); // Initialize the session
 
-      Connection.n();
-      Connection.AT("IncludeFolderProperties=true");
+      Connection.ClearDrafts();
+      Connection.Config("IncludeFolderProperties=true");
 
       if(!ErrorContext.fY(context.GetInput("Description"))) {
-        Connection.O(itemIndex, context.GetInput("Description"));
+        Connection.SetDraftDescription(itemIndex, context.GetInput("Description"));
       }
-      Connection.yd(itemIndex, ErrorContext.ToBool(context.GetInput("Starred"), false));
+      Connection.SetDraftStarred(itemIndex, ErrorContext.ToBool(context.GetInput("Starred"), false));
 
       String parentIds = "";
       if(!ErrorContext.fY(context.GetInput("ParentIds"))) {
@@ -481,7 +481,7 @@ namespace GoogleSheets {
       string newId = "";
       try {
         LogRequest("CreateFolder");
-        newId = Connection.yw(context.GetInput("Name"), parentIds);
+        newId = Connection.CreateFolder(context.GetInput("Name"), parentIds);
       } finally {
         this.LogResponse();
       }
@@ -525,24 +525,24 @@ namespace GoogleSheets {
     public void Execute(IRequestContext context) {
       Configure(context); // Initialize the session
 
-      Connection.AT("IncludeFolderProperties=true");
+      Connection.Config("IncludeFolderProperties=true");
 
-      Connection.n();
+      Connection.ClearDrafts();
 
       if(!ErrorContext.fY(context.GetInput("Description"))) {
-        Connection.O(itemIndex, context.GetInput("Description"));
+        Connection.SetDraftDescription(itemIndex, context.GetInput("Description"));
       }
-      Connection.yd(itemIndex, ErrorContext.ToBool(context.GetInput("Starred"), false));
-      Connection.C(itemIndex, ErrorContext.ToBool(context.GetInput("Restricted"), false));
+      Connection.SetDraftStarred(itemIndex, ErrorContext.ToBool(context.GetInput("Starred"), false));
+      Connection.SetDraftRestricted(itemIndex, ErrorContext.ToBool(context.GetInput("Restricted"), false));
 
       if(!ErrorContext.fY(context.GetInput("Parents"))) {
-        Connection.yJ(itemIndex, context.GetInput("Parents"));
+        Connection.SetDraftParents(itemIndex, context.GetInput("Parents"));
       }
 
       string newId = "";
       try {
         LogRequest("CreateSpreadsheet");
-        newId = Connection.yL( 
+        newId = Connection.CreateFile( 
                  context.GetInput("Title"),
                  "application/vnd.google-apps.spreadsheet"
                 );
@@ -584,12 +584,12 @@ namespace GoogleSheets {
     public void Execute(IRequestContext context) {
       Configure(context); // Initialize the session
 
-      Connection.y();
-      Connection.F(itemIndex, context.GetInput("PermissionId"));
+      Connection.ClearPermissionItems();
+      Connection.SetPermissionId(itemIndex, context.GetInput("PermissionId"));
       try {
         LogRequest("DeletePermission");
-        Connection.E(itemIndex, 3);
-        Connection.Al(this.ResourceId);
+        Connection.SetPermissionAction(itemIndex, 3);
+        Connection.ApplyPermissions(this.ResourceId);
       } finally {
         this.LogResponse();
       }
@@ -622,7 +622,7 @@ namespace GoogleSheets {
 
       try {
         LogRequest("DeleteResource");
-        Connection.AF(this.ResourceId);
+        Connection.DeleteFile(this.ResourceId);
       } finally {
         this.LogResponse();
       }
@@ -655,7 +655,7 @@ namespace GoogleSheets {
 
       try {
         LogRequest("DeleteTeamDrive");
-        Connection.Aj(context.GetInput("Id"));
+        Connection.DeleteTeamDrive(context.GetInput("Id"));
       } finally {
         this.LogResponse();
       }
@@ -682,22 +682,22 @@ namespace GoogleSheets {
     public void Execute(IRequestContext context) {
       Configure(context); // Initialize the session
 
-      Connection.q(ErrorContext.YI(context.GetInput("localfile"), null));
-      Connection.u(ErrorContext.ToBool(context.GetInput("Overwrite"), false));
+      Connection.SetLocalFile(ErrorContext.YI(context.GetInput("localfile"), null));
+      Connection.SetOverwrite(ErrorContext.ToBool(context.GetInput("Overwrite"), false));
 
       try {
         LogRequest("DownloadFile");
 
-        Connection.yx(this.ResourceId, ErrorContext.YI(context.GetInput("FileFormat"),""));
+        Connection.DownloadFile(this.ResourceId, ErrorContext.YI(context.GetInput("FileFormat"),""));
       } finally {
         this.LogResponse();
       }
 
-      if(Connection.E().Length > 0) {
+      if(Connection.GetContent().Length > 0) {
         if(context.GetInput("Encoding").Equals("NONE")) {
-          context.AddOutput("FileData", ErrorContext.aQ(Connection.E()));
+          context.AddOutput("FileData", ErrorContext.aQ(Connection.GetContent()));
         } else if(context.GetInput("Encoding").Equals("BASE64")) {
-          context.AddOutput("FileData", ErrorContext.aU(Connection.E()));
+          context.AddOutput("FileData", ErrorContext.aU(Connection.GetContent()));
         }
       }
 
@@ -720,19 +720,19 @@ namespace GoogleSheets {
       }
       SetContent(Connection, context);
 
-      Connection.n();
+      Connection.ClearDrafts();
       if(!ErrorContext.fY(context.GetInput("Description"))) {
-        Connection.O(itemIndex, context.GetInput("Description"));
+        Connection.SetDraftDescription(itemIndex, context.GetInput("Description"));
       }
-      Connection.yd(itemIndex, ErrorContext.ToBool(context.GetInput("Starred"), false));
+      Connection.SetDraftStarred(itemIndex, ErrorContext.ToBool(context.GetInput("Starred"), false));
       if(!ErrorContext.fY(context.GetInput("ParentIds"))) {
-        Connection.yJ(itemIndex, context.GetInput("ParentIds"));
+        Connection.SetDraftParents(itemIndex, context.GetInput("ParentIds"));
       }
 
       string newId = "";
       try {
         LogRequest("UploadFile");
-        newId = Connection.yL(context.GetInput("Name"), context.GetInput("MIMEType"));
+        newId = Connection.CreateFile(context.GetInput("Name"), context.GetInput("MIMEType"));
       } finally {
         this.LogResponse();
       }
@@ -749,9 +749,9 @@ namespace GoogleSheets {
     /* The content to upload: the LocalFile, else the FileData in its Encoding (NONE or BASE64). */
     internal static void SetContent(HttpConnection connection, IRequestContext context) {
       if(!ErrorContext.fY(context.GetInput("LocalFile"))) {
-        connection.q(context.GetInput("LocalFile"));
+        connection.SetLocalFile(context.GetInput("LocalFile"));
       } else if(!ErrorContext.fY(context.GetInput("FileData"))) {
-        connection.E(StringHelper.EqualsIgnoreCase(context.GetInput("Encoding"), "NONE") ? TextCodec.RK(context.GetInput("FileData")) : TextCodec.DecodeBase64(context.GetInput("FileData")));
+        connection.SetContent(StringHelper.EqualsIgnoreCase(context.GetInput("Encoding"), "NONE") ? TextCodec.RK(context.GetInput("FileData")) : TextCodec.DecodeBase64(context.GetInput("FileData")));
       }
     }
   }
@@ -764,16 +764,16 @@ namespace GoogleSheets {
       Configure(context); // Initialize the session
 
       UploadFileOperation.SetContent(Connection, context);
-      Connection.n();
+      Connection.ClearDrafts();
       if(!ErrorContext.fY(context.GetInput("Description"))) {
-        Connection.O(itemIndex, context.GetInput("Description"));
+        Connection.SetDraftDescription(itemIndex, context.GetInput("Description"));
       }
-      Connection.yd(itemIndex, ErrorContext.ToBool(context.GetInput("Starred"), false));
+      Connection.SetDraftStarred(itemIndex, ErrorContext.ToBool(context.GetInput("Starred"), false));
 
       string id = "";
       try {
         LogRequest("UpdateResource");
-        id = Connection.yZ(this.ResourceId, context.GetInput("Name"), context.GetInput("MIMEType"));
+        id = Connection.UpdateFile(this.ResourceId, context.GetInput("Name"), context.GetInput("MIMEType"));
       } finally {
         this.LogResponse();
       }
@@ -828,16 +828,16 @@ namespace GoogleSheets {
       Configure(context); // Initialize the session
 
       if(!ErrorContext.fY(context.GetInput("NextPageToken"))) {
-        Connection.m(context.GetInput("NextPageToken"));
+        Connection.SetPermissionsPageToken(context.GetInput("NextPageToken"));
       }
 
       int limit = ErrorContext.ToInt(context.GetInput("Limit"), -1);
       int resultsSoFar = ErrorContext.ToInt(context.GetInput("ResultsSoFar"), 0);
-      Connection.yU("pageSize", "" + (0 < limit && limit < 100 ? limit : 100));
+      Connection.AddQueryValue("pageSize", "" + (0 < limit && limit < 100 ? limit : 100));
 
       try {
         LogRequest("ListPermissions");
-        Connection.AN(this.ResourceId);
+        Connection.ListPermissions(this.ResourceId);
       } catch (RequestException e) {
           if(!ErrorContext.ar(e).Contains("not found")) {
             throw e;
@@ -846,43 +846,43 @@ namespace GoogleSheets {
         this.LogResponse();
       }
 
-      String nextPageToken = Connection.A();
-      for(int x = 0; x < Connection.m(); x++) {
+      String nextPageToken = Connection.GetPermissionsPageToken();
+      for(int x = 0; x < Connection.GetPermissionCount(); x++) {
         if(resultsSoFar >= limit && limit != -1) { break; } //we have reached limit rows so we stop going further
         resultsSoFar += 1;
 
         // Get role
         string role = "";
-        if(Connection.Re(x) == 0) { role = "READER";
-        } else if(Connection.Re(x) == 1) { role = "WRITER";
-        } else if(Connection.Re(x) == 2) { role = "OWNER";
-        } else if(Connection.Re(x) == 3) { role = "COMMENTER";
-        } else if(Connection.Re(x) == 4) { role = "ORGANIZER";
+        if(Connection.GetPermissionRole(x) == 0) { role = "READER";
+        } else if(Connection.GetPermissionRole(x) == 1) { role = "WRITER";
+        } else if(Connection.GetPermissionRole(x) == 2) { role = "OWNER";
+        } else if(Connection.GetPermissionRole(x) == 3) { role = "COMMENTER";
+        } else if(Connection.GetPermissionRole(x) == 4) { role = "ORGANIZER";
         }
         
         // Get type
         string type = "";
-        if(Connection.Ro(x) == 0) { type = "USER";
-        } else if(Connection.Ro(x) == 1) { type = "GROUP";
-        } else if(Connection.Ro(x) == 2) { type = "DOMAIN";
-        } else if(Connection.Ro(x) == 3) { type = "ANYONE";
+        if(Connection.GetPermissionType(x) == 0) { type = "USER";
+        } else if(Connection.GetPermissionType(x) == 1) { type = "GROUP";
+        } else if(Connection.GetPermissionType(x) == 2) { type = "DOMAIN";
+        } else if(Connection.GetPermissionType(x) == 3) { type = "ANYONE";
         }
 
         // Get discovery
         String allow = null;
         if(type.Equals("ANYONE") || type.Equals("DOMAIN")) {
-          allow = Connection.RY(x) ? "true" : "false";
+          allow = Connection.GetPermissionAllowFileDiscovery(x) ? "true" : "false";
         }
 
-        context.AddOutput("PermissionId",      Connection.RI(x));
+        context.AddOutput("PermissionId",      Connection.GetPermissionId(x));
         context.AddOutput("ResourceId",        this.ResourceId);
         context.AddOutput("Role",              role);
         context.AddOutput("Type",              type);
-        context.AddOutput("EmailAddress",      Connection.RA(x));
-        context.AddOutput("Domain",            Connection.RR(x));
+        context.AddOutput("EmailAddress",      Connection.GetPermissionEmail(x));
+        context.AddOutput("Domain",            Connection.GetPermissionDomain(x));
         context.AddOutput("AllowFileDiscovery",allow);
 
-        if(x + 1 == Connection.m() && !ErrorContext.fY(nextPageToken) && 
+        if(x + 1 == Connection.GetPermissionCount() && !ErrorContext.fY(nextPageToken) && 
            !ErrorContext.YP(nextPageToken, context.GetInput("OldPageToken"))
         ) {
           context.AddOutput("NextPageToken",  nextPageToken);
@@ -913,41 +913,41 @@ namespace GoogleSheets {
       Configure(context); // Initialize the session
 
       if(!ErrorContext.fY(context.GetInput("IncludeFiles"))) {
-        Connection.AT("IncludeFiles=" + context.GetInput("IncludeFiles"));
+        Connection.Config("IncludeFiles=" + context.GetInput("IncludeFiles"));
       }
 
       if(!ErrorContext.fY(context.GetInput("NextPageToken"))) {
-        Connection.Rj(context.GetInput("NextPageToken"));
+        Connection.SetResourcesPageToken(context.GetInput("NextPageToken"));
       }
 
       if(!ErrorContext.fY(context.GetInput("Query"))) {
-        Connection.yU("q", context.GetInput("Query"));
+        Connection.AddQueryValue("q", context.GetInput("Query"));
       }
 
       if(!ErrorContext.fY(context.GetInput("OrderBy"))) {
-        Connection.yU("orderBy", context.GetInput("OrderBy"));
+        Connection.AddQueryValue("orderBy", context.GetInput("OrderBy"));
       }
 
       if(TeamDriveSupport) {
-        Connection.yU("includeTeamDriveItems", "true");
+        Connection.AddQueryValue("includeTeamDriveItems", "true");
         if(!ErrorContext.fY(context.GetInput("TeamDriveId"))) {
-          Connection.yU("corpora", "teamDrive");
-          Connection.yU("teamDriveId", context.GetInput("TeamDriveId"));
+          Connection.AddQueryValue("corpora", "teamDrive");
+          Connection.AddQueryValue("teamDriveId", context.GetInput("TeamDriveId"));
         } else {
-          Connection.yU("corpora", "user,allTeamDrives");
+          Connection.AddQueryValue("corpora", "user,allTeamDrives");
         }
       }
 
       int limit = ErrorContext.ToInt(context.GetInput("Limit"), -1);
       int resultsSoFar = ErrorContext.ToInt(context.GetInput("ResultsSoFar"), 0);
-      Connection.yU("pageSize", "" + (0 < limit && limit < 1000 ? limit : 1000));
+      Connection.AddQueryValue("pageSize", "" + (0 < limit && limit < 1000 ? limit : 1000));
 
       try {
         LogRequest("ListResources");
         if(!ErrorContext.fY(context.GetInput("Id"))) {
-          Connection.AS(context.GetInput("Id"));
+          Connection.ListResourcesById(context.GetInput("Id"));
         } else {
-          Connection.s();
+          Connection.ListResources();
         }
       } catch (RequestException e) {
           if(!ErrorContext.ar(e).Contains("not found")) {
@@ -957,13 +957,13 @@ namespace GoogleSheets {
         this.LogResponse();
       }
 
-      String nextPageToken = Connection.I();
-      for(int x = 0; x < Connection.q(); x++) {
+      String nextPageToken = Connection.GetResourcesPageToken();
+      for(int x = 0; x < Connection.GetResourceCount(); x++) {
         if(resultsSoFar >= limit && limit != -1) { break; } //we have reached limit rows so we stop going further
         resultsSoFar += 1;
         WriteFileMetadata(x); // Add resource to table
 
-        if(x + 1 == Connection.q() && (!(resultsSoFar >= limit && limit != -1)) && !ErrorContext.fY(nextPageToken) && 
+        if(x + 1 == Connection.GetResourceCount() && (!(resultsSoFar >= limit && limit != -1)) && !ErrorContext.fY(nextPageToken) && 
            !ErrorContext.YP(nextPageToken, context.GetInput("OldPageToken"))
         ) {
           context.AddOutput("NextPageToken",  nextPageToken);
@@ -994,39 +994,39 @@ namespace GoogleSheets {
       Configure(context); // Initialize the session
 
       if(!ErrorContext.fY(context.GetInput("NextPageToken"))) {
-        Connection.Ao(context.GetInput("NextPageToken"));
+        Connection.SetTeamDrivesPageToken(context.GetInput("NextPageToken"));
       }
 
       if(!ErrorContext.fY(context.GetInput("Query"))) {
-        Connection.yU("q", context.GetInput("Query"));
+        Connection.AddQueryValue("q", context.GetInput("Query"));
       }
 
       if(!ErrorContext.fY(context.GetInput("OrderBy"))) {
-        Connection.yU("orderBy", context.GetInput("OrderBy"));
+        Connection.AddQueryValue("orderBy", context.GetInput("OrderBy"));
       }
 
       if(!ErrorContext.fY(context.GetInput("DomainAdminAccess"))) {
-        Connection.yU("useDomainAdminAccess", context.GetInput("DomainAdminAccess"));
+        Connection.AddQueryValue("useDomainAdminAccess", context.GetInput("DomainAdminAccess"));
       }
 
       int limit = ErrorContext.ToInt(context.GetInput("Limit"), -1);
       int resultsSoFar = ErrorContext.ToInt(context.GetInput("ResultsSoFar"), 0);
-      Connection.yU("pageSize", "" + (0 < limit && limit < 100 ? limit : 100));
+      Connection.AddQueryValue("pageSize", "" + (0 < limit && limit < 100 ? limit : 100));
 
       try {
         LogRequest("ListTeamDrives");
-        Connection.z();
+        Connection.ListTeamDrives();
       } finally {
         this.LogResponse();
       }
 
-      String nextPageToken = Connection.t();
-      for(int x = 0; x < Connection.B(); x++) {
+      String nextPageToken = Connection.GetTeamDrivesPageToken();
+      for(int x = 0; x < Connection.GetTeamDriveCount(); x++) {
         if(resultsSoFar >= limit && limit != -1) { break; } //we have reached limit rows so we stop going further
         resultsSoFar += 1;
         WriteTeamDriveMetadata(x); // Add resource to table
 
-        if(x + 1 == Connection.B() && 
+        if(x + 1 == Connection.GetTeamDriveCount() && 
            (!(resultsSoFar >= limit && limit != -1)) && 
            !ErrorContext.fY(nextPageToken) && 
            !ErrorContext.YP(nextPageToken, context.GetInput("OldPageToken"))

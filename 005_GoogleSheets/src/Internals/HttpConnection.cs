@@ -30,13 +30,13 @@ namespace GoogleSheets {
 
 	/// <summary>
 	/// The Drive v3 connection the Drive operations (DriveProviderBase) run on: the settings of its
-	/// requests (AT "Name=Value" or a value by name; the host is HostName, https://www.googleapis.com
-	/// by default; A the Authorization header, Ak the timeout, the proxy Rv/Rk/RC/Rh/RT/Rb/RP, the
-	/// firewall u/C/j/g/F/v, R the object its certificate checks go to), the query values of the
-	/// next requests (yU; a q value narrows the query a call makes, until g forgets them) and the
-	/// calls: files (s list, AS by id, Ag the files in folders, yw create a folder, yL create a
-	/// file, uploading the content of q or E when there is one, yZ update a file, AF delete, yx download or export), permissions (AN list, Al apply the items y/p/v/L/d/F/E
-	/// made) and team drives (z list, yT create, Aj delete), each with the rows it read.
+	/// requests (Config "Name=Value" or a value by name; the host is HostName, https://www.googleapis.com
+	/// by default; SetAuthorization the Authorization header, SetTimeout the timeout, the proxy SetProxy*, the
+	/// firewall ResetFirewall/SetFirewall*, SetEventSink the object its certificate checks go to), the query values of the
+	/// next requests (AddQueryValue; a q value narrows the query a call makes, until ClearQueryValues forgets them) and the
+	/// calls: files (ListResources list, ListResourcesById by id, ListChildren the files in folders, CreateFolder create a folder, CreateFile create a
+	/// file, uploading the content of SetLocalFile or SetContent when there is one, UpdateFile update a file, DeleteFile delete, DownloadFile download or export), permissions (ListPermissions list, ApplyPermissions apply the items ClearPermissionItems/SetPermission*
+	/// made) and team drives (ListTeamDrives list, CreateTeamDrive create, DeleteTeamDrive delete), each with the rows it read.
 	/// </summary>
 	internal class HttpConnection {
 		private const string FolderType = "application/vnd.google-apps.folder";
@@ -78,7 +78,7 @@ namespace GoogleSheets {
 		private string transferredHeaders = "";
 		private string transferredData = "";
 
-		/// <summary>A permission read or to be applied: E's action 1 adds, 2 updates the role, 3 deletes.</summary>
+		/// <summary>A permission read or to be applied: SetPermissionAction's action 1 adds, 2 updates the role, 3 deletes.</summary>
 		private sealed class Permission {
 			public string Id;
 			public int Role;
@@ -103,9 +103,9 @@ namespace GoogleSheets {
 			"canEdit", "canListChildren", "canManageMembers", "canReadRevisions", "canRemoveChildren", "canRename", "canRenameTeamDrive", "canShare" };
 
 		// Settings.
-		public void R(object sink) { events = sink; }
+		public void SetEventSink(object sink) { events = sink; }
 
-		public string AT(string setting) {
+		public string Config(string setting) {
 			if (setting == null) return "";
 			int eq = setting.IndexOf('=');
 			if (eq < 0) {
@@ -126,42 +126,42 @@ namespace GoogleSheets {
 			return "";
 		}
 
-		public void A(string value) { authorization = value; }
-		public void Ak(int seconds) { timeout = seconds; }
-		public void Rv(bool value) { proxyAuto = value; }
-		public void Rk(string value) { proxyServer = value; }
-		public void RC(int value) { proxyPort = value; }
-		public void Rh(int value) { proxyAuthScheme = value; }
-		public void RT(string value) { proxyUser = value; }
-		public void Rb(string value) { proxyPassword = value; }
-		public void RP(int value) { proxySsl = value; }
+		public void SetAuthorization(string value) { authorization = value; }
+		public void SetTimeout(int seconds) { timeout = seconds; }
+		public void SetProxyAutoDetect(bool value) { proxyAuto = value; }
+		public void SetProxyServer(string value) { proxyServer = value; }
+		public void SetProxyPort(int value) { proxyPort = value; }
+		public void SetProxyAuthScheme(int value) { proxyAuthScheme = value; }
+		public void SetProxyUser(string value) { proxyUser = value; }
+		public void SetProxyPassword(string value) { proxyPassword = value; }
+		public void SetProxySsl(int value) { proxySsl = value; }
 
 		/// <summary>Forgets the firewall.</summary>
-		public void u() {
+		public void ResetFirewall() {
 			firewallHost = null;
 			firewallPort = 0;
 			firewallUser = null;
 			firewallPassword = null;
 			firewallType = 0;
 		}
-		public void C(string host) { firewallHost = host; }
-		public void j(int port) { firewallPort = port; }
-		public void g(string user) { firewallUser = user; }
-		public void F(string password) { firewallPassword = password; }
-		public void v(int type) { firewallType = type; }
+		public void SetFirewallHost(string host) { firewallHost = host; }
+		public void SetFirewallPort(int port) { firewallPort = port; }
+		public void SetFirewallUser(string user) { firewallUser = user; }
+		public void SetFirewallPassword(string password) { firewallPassword = password; }
+		public void SetFirewallType(int type) { firewallType = type; }
 
 		/// <summary>A query value of the next requests.</summary>
-		public void yU(string name, string value) { filters.Add(new KeyValuePair<string, string>(name, value)); }
+		public void AddQueryValue(string name, string value) { filters.Add(new KeyValuePair<string, string>(name, value)); }
 
 		/// <summary>Forgets the query values.</summary>
-		public void g() { filters.Clear(); }
+		public void ClearQueryValues() { filters.Clear(); }
 
 		// Files.
-		public void Rj(string token) { resourcesPageToken = token ?? ""; }
-		public string I() { return resourcesPageToken; }
-		public int q() { return resources.Count; }
+		public void SetResourcesPageToken(string token) { resourcesPageToken = token ?? ""; }
+		public string GetResourcesPageToken() { return resourcesPageToken; }
+		public int GetResourceCount() { return resources.Count; }
 
-		public void s() {
+		public void ListResources() {
 			List<KeyValuePair<string, string>> query = Query("supportsTeamDrives", "true", "fields", "*");
 			if (resourcesPageToken.Length > 0) query.Add(new KeyValuePair<string, string>("pageToken", resourcesPageToken));
 			XElement root = Json(Send("GET", "/drive/v3/files", query, null, true));
@@ -171,7 +171,7 @@ namespace GoogleSheets {
 		}
 
 		/// <summary>The files of the ids (comma separated).</summary>
-		public void AS(string ids) {
+		public void ListResourcesById(string ids) {
 			List<XElement> found = new List<XElement>();
 			foreach (string id in ErrorContext.KY(ids ?? "", ",")) {
 				if (ErrorContext.fY(id)) continue;
@@ -182,8 +182,8 @@ namespace GoogleSheets {
 			resourcesPageToken = "";
 		}
 
-		/// <summary>The files in the folders of the ids (comma separated): R counts them, I and h give their id and link, F the next page's token.</summary>
-		public void Ag(string parentIds) {
+		/// <summary>The files in the folders of the ids (comma separated): GetChildCount counts them, GetChildId and GetChildLink give their id and link, GetChildrenPageToken the next page's token.</summary>
+		public void ListChildren(string parentIds) {
 			StringBuilder q = new StringBuilder();
 			foreach (string id in ErrorContext.KY(parentIds ?? "", ",")) {
 				if (ErrorContext.fY(id)) continue;
@@ -199,28 +199,28 @@ namespace GoogleSheets {
 			childrenPageToken = SheetsHttp.Text(root, "nextPageToken") ?? "";
 		}
 
-		public int R() { return children.Count; }
-		public string I(int index) { return SheetsHttp.Text(children[index], "id"); }
-		public string h(int index) { return SheetsHttp.Text(children[index], "webViewLink"); }
-		public string F() { return childrenPageToken; }
+		public int GetChildCount() { return children.Count; }
+		public string GetChildId(int index) { return SheetsHttp.Text(children[index], "id"); }
+		public string GetChildLink(int index) { return SheetsHttp.Text(children[index], "webViewLink"); }
+		public string GetChildrenPageToken() { return childrenPageToken; }
 
-		public string Rw(int x) { return SheetsHttp.Text(resources[x], "id"); }
-		public int AI(int x) { return Rx(x) == FolderType ? 1 : 0; }
-		public string RD(int x) { return SheetsHttp.Text(resources[x], "name"); }
-		public string Rg(int x) { return SheetsHttp.Text(resources[x], "description"); }
-		public string RN(int x) { return SheetsHttp.Text(resources[x], "fileExtension"); }
-		public string Rx(int x) { return SheetsHttp.Text(resources[x], "mimeType"); }
-		public string RS(int x) { return SheetsHttp.Text(resources[x], "createdTime"); }
-		public string Rl(int x) { return SheetsHttp.Text(resources[x], "modifiedTime"); }
-		public long RZ(int x) { return ErrorContext.ToInt(SheetsHttp.Text(resources[x], "size"), 0); }
-		public string Rq(int x) { return Owner(x, "displayName"); }
-		public string Ru(int x) { return Owner(x, "emailAddress"); }
-		public bool AY(int x) { return ErrorContext.ToBool(SheetsHttp.Text(resources[x], "starred"), false); }
-		public bool AA(int x) { return ErrorContext.ToBool(SheetsHttp.Text(resources[x], "trashed"), false); }
-		public bool Ae(int x) { return ErrorContext.ToBool(SheetsHttp.Text(resources[x], "viewedByMe"), false); }
-		public string AR(int x) { return SheetsHttp.Text(resources[x], "teamDriveId"); }
+		public string GetResourceId(int x) { return SheetsHttp.Text(resources[x], "id"); }
+		public int GetResourceFolderFlag(int x) { return GetResourceMimeType(x) == FolderType ? 1 : 0; }
+		public string GetResourceName(int x) { return SheetsHttp.Text(resources[x], "name"); }
+		public string GetResourceDescription(int x) { return SheetsHttp.Text(resources[x], "description"); }
+		public string GetResourceExtension(int x) { return SheetsHttp.Text(resources[x], "fileExtension"); }
+		public string GetResourceMimeType(int x) { return SheetsHttp.Text(resources[x], "mimeType"); }
+		public string GetResourceCreatedTime(int x) { return SheetsHttp.Text(resources[x], "createdTime"); }
+		public string GetResourceModifiedTime(int x) { return SheetsHttp.Text(resources[x], "modifiedTime"); }
+		public long GetResourceSize(int x) { return ErrorContext.ToInt(SheetsHttp.Text(resources[x], "size"), 0); }
+		public string GetResourceOwnerName(int x) { return Owner(x, "displayName"); }
+		public string GetResourceOwnerEmail(int x) { return Owner(x, "emailAddress"); }
+		public bool GetResourceStarred(int x) { return ErrorContext.ToBool(SheetsHttp.Text(resources[x], "starred"), false); }
+		public bool GetResourceTrashed(int x) { return ErrorContext.ToBool(SheetsHttp.Text(resources[x], "trashed"), false); }
+		public bool GetResourceViewed(int x) { return ErrorContext.ToBool(SheetsHttp.Text(resources[x], "viewedByMe"), false); }
+		public string GetResourceTeamDriveId(int x) { return SheetsHttp.Text(resources[x], "teamDriveId"); }
 
-		public string Rm(int x) {
+		public string GetResourceParentIds(int x) {
 			List<string> ids = new List<string>();
 			foreach (XElement parent in SheetsHttp.Items(resources[x], "parents")) ids.Add(parent.Value);
 			return string.Join(",", ids.ToArray());
@@ -231,12 +231,12 @@ namespace GoogleSheets {
 			return null;
 		}
 
-		/// <summary>Starts the properties of a new file or folder (O description, yd starred, C restricted, yJ parents).</summary>
-		public void n() { drafts.Clear(); }
-		public void O(int index, string value) { DraftAt(index).Description = value; }
-		public void yd(int index, bool value) { DraftAt(index).Starred = value; }
-		public void C(int index, bool value) { DraftAt(index).Restricted = value; }
-		public void yJ(int index, string value) { DraftAt(index).Parents = value; }
+		/// <summary>Starts the properties of a new file or folder (SetDraftDescription description, SetDraftStarred starred, SetDraftRestricted restricted, SetDraftParents parents).</summary>
+		public void ClearDrafts() { drafts.Clear(); }
+		public void SetDraftDescription(int index, string value) { DraftAt(index).Description = value; }
+		public void SetDraftStarred(int index, bool value) { DraftAt(index).Starred = value; }
+		public void SetDraftRestricted(int index, bool value) { DraftAt(index).Restricted = value; }
+		public void SetDraftParents(int index, string value) { DraftAt(index).Parents = value; }
 
 		private Draft DraftAt(int index) {
 			while (drafts.Count <= index) drafts.Add(new Draft());
@@ -244,9 +244,9 @@ namespace GoogleSheets {
 		}
 
 		/// <summary>Creates a folder in the parents (comma separated) and gives its id.</summary>
-		public string yw(string name, string parentIds) {
+		public string CreateFolder(string name, string parentIds) {
 			if (ErrorContext.fY(name)) throw new RequestException("400", "Must specify a name when calling this method.");
-			Draft draft = StringHelper.EqualsIgnoreCase(AT("IncludeFolderProperties"), "true") && drafts.Count > 0 ? drafts[0] : null;
+			Draft draft = StringHelper.EqualsIgnoreCase(Config("IncludeFolderProperties"), "true") && drafts.Count > 0 ? drafts[0] : null;
 			BatchBuilder body = new BatchBuilder();
 			body.h("/json/name", name, CategoryCatalog<CategoryKind>.G);
 			body.h("/json/mimeType", FolderType, CategoryCatalog<CategoryKind>.G);
@@ -258,8 +258,8 @@ namespace GoogleSheets {
 			return SheetsHttp.Text(Json(Send("POST", "/drive/v3/files", Query("supportsTeamDrives", "true"), body.ToString(), false)), "id");
 		}
 
-		/// <summary>Creates a file of a type (a spreadsheet: application/vnd.google-apps.spreadsheet) with the properties of n and gives its id.</summary>
-		public string yL(string name, string mimeType) {
+		/// <summary>Creates a file of a type (a spreadsheet: application/vnd.google-apps.spreadsheet) with the properties of ClearDrafts and gives its id.</summary>
+		public string CreateFile(string name, string mimeType) {
 			if (ErrorContext.fY(name)) throw new RequestException("400", "Must specify a file name to use as the new resource name when calling this method.");
 			Draft draft = drafts.Count > 0 ? drafts[0] : new Draft();
 			BatchBuilder body = new BatchBuilder();
@@ -273,8 +273,8 @@ namespace GoogleSheets {
 			return SheetsHttp.Text(Json(media != null ? Upload("POST", null, body.ToString(), media) : Send("POST", "/drive/v3/files", Query("supportsTeamDrives", "true"), body.ToString(), false)), "id");
 		}
 
-		/// <summary>Updates a file: its name, the properties of n and, when there is content to upload, its type and content; gives its id.</summary>
-		public string yZ(string id, string name, string mimeType) {
+		/// <summary>Updates a file: its name, the properties of ClearDrafts and, when there is content to upload, its type and content; gives its id.</summary>
+		public string UpdateFile(string id, string name, string mimeType) {
 			if (ErrorContext.fY(id)) throw new RequestException("400", "Must specify a resource Id when calling this method.");
 			Draft draft = drafts.Count > 0 ? drafts[0] : new Draft();
 			byte[] media = Media();
@@ -286,7 +286,7 @@ namespace GoogleSheets {
 			return SheetsHttp.Text(Json(media != null ? Upload("PATCH", id, body.ToString(), media) : Send("PATCH", "/drive/v3/files/" + Uri.EscapeDataString(id), Query("supportsTeamDrives", "true"), body.ToString(), false)), "id");
 		}
 
-		/// <summary>The content an upload sends: the local file q names, else the bytes E was given; null when there is none.</summary>
+		/// <summary>The content an upload sends: the local file SetLocalFile names, else the bytes SetContent was given; null when there is none.</summary>
 		private byte[] Media() {
 			if (!ErrorContext.fY(localFile)) return File.ReadAllBytes(Environment.ExpandEnvironmentVariables(localFile));
 			return content.Length > 0 ? content : null;
@@ -308,22 +308,22 @@ namespace GoogleSheets {
 				if (!ErrorContext.fY(id)) body.h("/json/parents[" + (i++) + "]", id.Trim(), CategoryCatalog<CategoryKind>.G);
 		}
 
-		public void AF(string id) {
+		public void DeleteFile(string id) {
 			if (ErrorContext.fY(id)) throw new RequestException("400", "Must specify a resource Id when calling this method.");
 			Send("DELETE", "/drive/v3/files/" + Uri.EscapeDataString(id), Query("supportsTeamDrives", "true"), null, false);
 		}
 
-		/// <summary>Where a download is written (none: it is kept, E gives it) and whether a file there may be replaced.</summary>
-		public void q(string file) { localFile = file; }
-		public void u(bool value) { overwrite = value; }
-		public byte[] E() { return content; }
-		public void E(byte[] data) { content = data ?? new byte[0]; }
+		/// <summary>Where a download is written (none: it is kept, GetContent gives it) and whether a file there may be replaced.</summary>
+		public void SetLocalFile(string file) { localFile = file; }
+		public void SetOverwrite(bool value) { overwrite = value; }
+		public byte[] GetContent() { return content; }
+		public void SetContent(byte[] data) { content = data ?? new byte[0]; }
 
 		/// <summary>
 		/// Downloads a file; a Google document is exported in the format given (its Office
 		/// format when none is given). A folder can't be downloaded.
 		/// </summary>
-		public void yx(string id, string format) {
+		public void DownloadFile(string id, string format) {
 			if (ErrorContext.fY(id)) throw new RequestException("400", "Must specify a resource Id when calling this method.");
 			string path = "/drive/v3/files/" + Uri.EscapeDataString(id);
 			string type = SheetsHttp.Text(Json(Send("GET", path, Query("supportsTeamDrives", "true", "fields", "*"), null, false)), "mimeType") ?? "";
@@ -354,11 +354,11 @@ namespace GoogleSheets {
 		}
 
 		// Permissions.
-		public void m(string token) { permissionsPageToken = token ?? ""; }
-		public string A() { return permissionsPageToken; }
-		public int m() { return permissions.Count; }
+		public void SetPermissionsPageToken(string token) { permissionsPageToken = token ?? ""; }
+		public string GetPermissionsPageToken() { return permissionsPageToken; }
+		public int GetPermissionCount() { return permissions.Count; }
 
-		public void AN(string id) {
+		public void ListPermissions(string id) {
 			if (ErrorContext.fY(id)) throw new RequestException("400", "Must specify a file, folder, or team drive Id when calling this method.");
 			List<KeyValuePair<string, string>> query = Query("supportsTeamDrives", "true", "fields", "*");
 			if (permissionsPageToken.Length > 0) query.Add(new KeyValuePair<string, string>("pageToken", permissionsPageToken));
@@ -377,22 +377,22 @@ namespace GoogleSheets {
 			permissionsPageToken = SheetsHttp.Text(root, "nextPageToken") ?? "";
 		}
 
-		public string RI(int x) { return x < permissions.Count ? permissions[x].Id : null; }
-		public int Re(int x) { return permissions[x].Role; }
-		public int Ro(int x) { return permissions[x].Type; }
-		public bool RY(int x) { return permissions[x].AllowFileDiscovery; }
-		public string RA(int x) { return permissions[x].EmailAddress; }
-		public string RR(int x) { return permissions[x].Domain; }
+		public string GetPermissionId(int x) { return x < permissions.Count ? permissions[x].Id : null; }
+		public int GetPermissionRole(int x) { return permissions[x].Role; }
+		public int GetPermissionType(int x) { return permissions[x].Type; }
+		public bool GetPermissionAllowFileDiscovery(int x) { return permissions[x].AllowFileDiscovery; }
+		public string GetPermissionEmail(int x) { return permissions[x].EmailAddress; }
+		public string GetPermissionDomain(int x) { return permissions[x].Domain; }
 
 		/// <summary>Starts the permission items to apply.</summary>
-		public void y() { permissions.Clear(); }
-		public void p(int index, int role) { PermissionAt(index).Role = role; }
-		public void v(int index, int type) { PermissionAt(index).Type = type; }
-		public void y(int index, bool allow) { PermissionAt(index).AllowFileDiscovery = allow; }
-		public void L(int index, string email) { PermissionAt(index).EmailAddress = email; }
-		public void d(int index, string domain) { PermissionAt(index).Domain = domain; }
-		public void F(int index, string id) { PermissionAt(index).Id = id; }
-		public void E(int index, int action) { PermissionAt(index).Action = action; }
+		public void ClearPermissionItems() { permissions.Clear(); }
+		public void SetPermissionRole(int index, int role) { PermissionAt(index).Role = role; }
+		public void SetPermissionType(int index, int type) { PermissionAt(index).Type = type; }
+		public void SetPermissionAllowFileDiscovery(int index, bool allow) { PermissionAt(index).AllowFileDiscovery = allow; }
+		public void SetPermissionEmail(int index, string email) { PermissionAt(index).EmailAddress = email; }
+		public void SetPermissionDomain(int index, string domain) { PermissionAt(index).Domain = domain; }
+		public void SetPermissionId(int index, string id) { PermissionAt(index).Id = id; }
+		public void SetPermissionAction(int index, int action) { PermissionAt(index).Action = action; }
 
 		private Permission PermissionAt(int index) {
 			while (permissions.Count <= index) permissions.Add(new Permission());
@@ -400,7 +400,7 @@ namespace GoogleSheets {
 		}
 
 		/// <summary>Applies each permission item to the file: an added one takes the id the service gives it.</summary>
-		public void Al(string id) {
+		public void ApplyPermissions(string id) {
 			if (ErrorContext.fY(id)) throw new RequestException("400", "Must specify a resource Id when calling this method.");
 			string path = "/drive/v3/files/" + Uri.EscapeDataString(id) + "/permissions";
 			for (int i = 0; i < permissions.Count; i++) {
@@ -432,11 +432,11 @@ namespace GoogleSheets {
 		}
 
 		// Team drives.
-		public void Ao(string token) { teamDrivesPageToken = token ?? ""; }
-		public string t() { return teamDrivesPageToken; }
-		public int B() { return teamDrives.Count; }
+		public void SetTeamDrivesPageToken(string token) { teamDrivesPageToken = token ?? ""; }
+		public string GetTeamDrivesPageToken() { return teamDrivesPageToken; }
+		public int GetTeamDriveCount() { return teamDrives.Count; }
 
-		public void z() {
+		public void ListTeamDrives() {
 			List<KeyValuePair<string, string>> query = Query("fields", "*");
 			if (teamDrivesPageToken.Length > 0) query.Add(new KeyValuePair<string, string>("pageToken", teamDrivesPageToken));
 			XElement root = Json(Send("GET", "/drive/v3/teamdrives", query, null, true));
@@ -445,26 +445,26 @@ namespace GoogleSheets {
 			teamDrivesPageToken = SheetsHttp.Text(root, "nextPageToken") ?? "";
 		}
 
-		public string Ab(int x) { return SheetsHttp.Text(teamDrives[x], "id"); }
-		public string AC(int x) { return SheetsHttp.Text(teamDrives[x], "name"); }
-		public string Av(int x) { return SheetsHttp.Text(teamDrives[x], "createdTime"); }
+		public string GetTeamDriveId(int x) { return SheetsHttp.Text(teamDrives[x], "id"); }
+		public string GetTeamDriveName(int x) { return SheetsHttp.Text(teamDrives[x], "name"); }
+		public string GetTeamDriveCreatedTime(int x) { return SheetsHttp.Text(teamDrives[x], "createdTime"); }
 
 		/// <summary>The capabilities of a team drive as bits, canAddChildren the lowest.</summary>
-		public int Ah(int x) {
+		public int GetTeamDriveCapabilities(int x) {
 			int bits = 0;
 			for (int i = 0; i < Capabilities.Length; i++)
 				if (ErrorContext.ToBool(SheetsHttp.Text(teamDrives[x], "capabilities", Capabilities[i]), false)) bits |= 1 << i;
 			return bits;
 		}
 
-		public string yT(string name, string requestId) {
+		public string CreateTeamDrive(string name, string requestId) {
 			if (ErrorContext.fY(name)) throw new RequestException("400", "Must specify a name when calling this method.");
 			BatchBuilder body = new BatchBuilder();
 			body.h("/json/name", name, CategoryCatalog<CategoryKind>.G);
 			return SheetsHttp.Text(Json(Send("POST", "/drive/v3/teamdrives", Query("requestId", requestId), body.ToString(), false)), "id");
 		}
 
-		public void Aj(string id) {
+		public void DeleteTeamDrive(string id) {
 			if (ErrorContext.fY(id)) throw new RequestException("400", "Must specify a team drive Id when calling this method.");
 			Send("DELETE", "/drive/v3/teamdrives/" + Uri.EscapeDataString(id), new List<KeyValuePair<string, string>>(), null, false);
 		}
@@ -482,7 +482,7 @@ namespace GoogleSheets {
 
 		/// <summary>
 		/// Sends a request to the host and gives the body of its answer. With filters, the query
-		/// values of yU join the call's own: a q value narrows the call's q ("(q) and (value)"), the
+		/// values of AddQueryValue join the call's own: a q value narrows the call's q ("(q) and (value)"), the
 		/// others are added where the call sets none.
 		/// </summary>
 		private byte[] Send(string method, string path, List<KeyValuePair<string, string>> query, string body, bool filtered) {
@@ -501,18 +501,18 @@ namespace GoogleSheets {
 				foreach (KeyValuePair<string, string> filter in filters)
 					if (filter.Key != "q" && query.FindIndex(delegate(KeyValuePair<string, string> e) { return e.Key == filter.Key; }) < 0) query.Add(filter);
 			}
-			StringBuilder url = new StringBuilder(path.StartsWith("https://") || path.StartsWith("http://") ? "" : ErrorContext.YI(AT("HostName"), "https://www.googleapis.com").TrimEnd('/')).Append(path);
+			StringBuilder url = new StringBuilder(path.StartsWith("https://") || path.StartsWith("http://") ? "" : ErrorContext.YI(Config("HostName"), "https://www.googleapis.com").TrimEnd('/')).Append(path);
 			for (int i = 0; i < query.Count; i++)
 				url.Append(i == 0 ? '?' : '&').Append(Uri.EscapeDataString(query[i].Key)).Append('=').Append(Uri.EscapeDataString(query[i].Value ?? ""));
 
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(url.ToString());
 			request.Method = method;
 			if (timeout > 0) request.Timeout = timeout * 1000;
-			if (!ErrorContext.fY(AT("UserAgent"))) request.UserAgent = AT("UserAgent");
-			if (StringHelper.EqualsIgnoreCase(AT("KeepAlive"), "false")) request.KeepAlive = false;
+			if (!ErrorContext.fY(Config("UserAgent"))) request.UserAgent = Config("UserAgent");
+			if (StringHelper.EqualsIgnoreCase(Config("KeepAlive"), "false")) request.KeepAlive = false;
 			if (!ErrorContext.fY(authorization)) request.Headers[HttpRequestHeader.Authorization] = authorization;
 			request.Proxy = Proxy();
-			if (!ErrorContext.fY(AT("ProxyAuthorization"))) request.Headers["Proxy-Authorization"] = AT("ProxyAuthorization");
+			if (!ErrorContext.fY(Config("ProxyAuthorization"))) request.Headers["Proxy-Authorization"] = Config("ProxyAuthorization");
 			request.ServerCertificateValidationCallback = Validate;
 			if (sent != null) {
 				request.ContentType = contentType;
@@ -549,7 +549,7 @@ namespace GoogleSheets {
 			return answer;
 		}
 
-		/// <summary>The proxy of a request: the system's (Rv), the proxy server, or a tunnelling firewall.</summary>
+		/// <summary>The proxy of a request: the system's (SetProxyAutoDetect), the proxy server, or a tunnelling firewall.</summary>
 		private IWebProxy Proxy() {
 			if (proxyAuto) return WebRequest.GetSystemWebProxy();
 			if (!ErrorContext.fY(proxyServer)) {
