@@ -534,13 +534,13 @@ namespace GoogleSheets
 		{
 			Contract.Assert(this.source != null);
 			((IColumnExpression)this.source).Prepare(sink);
-			if (ErrorContext.YP(GetAlias(), AggregateNames.Count))
+			if (ErrorContext.EqualsIC(GetAlias(), AggregateNames.Count))
 			{
 				this.accumulator = new AggregateColumn.CountAllAccumulator();
 			}
 			else
 			{
-				if (ErrorContext.YP(GetAlias(), AggregateNames.CountBig))
+				if (ErrorContext.EqualsIC(GetAlias(), AggregateNames.CountBig))
 				{
 					this.accumulator = new AggregateColumn.CountAllLongAccumulator();
 				}
@@ -551,55 +551,55 @@ namespace GoogleSheets
 					{
 						throw new Exception("Aggregate function " + GetAlias().ToUpper() + " cannot contain '*' argument");
 					}
-					if (ErrorContext.YP(GetAlias(), AggregateNames.Avg))
+					if (ErrorContext.EqualsIC(GetAlias(), AggregateNames.Avg))
 					{
 						this.accumulator = new AggregateColumn.CountAccumulator(this.source.GetColumnInfo(-1, 0));
 					}
 					else
 					{
-						if (ErrorContext.YP(GetAlias(), AggregateNames.Var))
+						if (ErrorContext.EqualsIC(GetAlias(), AggregateNames.Var))
 						{
 							this.accumulator = new AggregateColumn.SampleVarianceAccumulator(this.source.GetColumnInfo(-1, 0));
 						}
 						else
 						{
-							if (ErrorContext.YP(GetAlias(), AggregateNames.VarP))
+							if (ErrorContext.EqualsIC(GetAlias(), AggregateNames.VarP))
 							{
 								this.accumulator = new AggregateColumn.VarianceAccumulator(this.source.GetColumnInfo(-1, 0));
 							}
 							else
 							{
-								if (ErrorContext.YP(GetAlias(), AggregateNames.StDev))
+								if (ErrorContext.EqualsIC(GetAlias(), AggregateNames.StDev))
 								{
 									this.accumulator = new AggregateColumn.SampleStdDevAccumulator(this.source.GetColumnInfo(-1, 0));
 								}
 								else
 								{
-									if (ErrorContext.YP(GetAlias(), AggregateNames.StDevP))
+									if (ErrorContext.EqualsIC(GetAlias(), AggregateNames.StDevP))
 									{
 										this.accumulator = new AggregateColumn.StdDevAccumulator(this.source.GetColumnInfo(-1, 0));
 									}
 									else
 									{
-										if (ErrorContext.YP(GetAlias(), AggregateNames.Min))
+										if (ErrorContext.EqualsIC(GetAlias(), AggregateNames.Min))
 										{
 											this.accumulator = new AggregateColumn.MinAccumulator(this.source.GetColumnInfo(-1, 0));
 										}
 										else
 										{
-											if (ErrorContext.YP(GetAlias(), AggregateNames.Max))
+											if (ErrorContext.EqualsIC(GetAlias(), AggregateNames.Max))
 											{
 												this.accumulator = new AggregateColumn.MaxAccumulator(this.source.GetColumnInfo(-1, 0));
 											}
 											else
 											{
-												if (ErrorContext.YP(GetAlias(), AggregateNames.Sum))
+												if (ErrorContext.EqualsIC(GetAlias(), AggregateNames.Sum))
 												{
 													this.accumulator = new AggregateColumn.SumAccumulator(this.source.GetColumnInfo(-1, 0));
 												}
 												else
 												{
-													if (ErrorContext.YP(GetAlias(), AggregateNames.FirstValue))
+													if (ErrorContext.EqualsIC(GetAlias(), AggregateNames.FirstValue))
 													{
 														this.accumulator = new AggregateColumn.FirstValueAccumulator(this.source.GetColumnInfo(-1, 0));
 													}
@@ -646,7 +646,7 @@ namespace GoogleSheets
 			{
 				if (newSource != null && newSource is StarColumn)
 				{
-					if (ErrorContext.YP(((StarColumn)newSource).GetName(), "*"))
+					if (ErrorContext.EqualsIC(((StarColumn)newSource).GetName(), "*"))
 					{
 						this.isStar = true;
 						// '*' is swapped for a literal 1 column that has this column as its owner.
@@ -714,7 +714,7 @@ namespace GoogleSheets
 		/// </summary>
 		public bool IsCountFunction()
 		{
-			bool result = ErrorContext.YP(GetAlias(), "COUNT");
+			bool result = ErrorContext.EqualsIC(GetAlias(), "COUNT");
 			return result;
 		}
 

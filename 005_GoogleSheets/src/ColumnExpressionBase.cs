@@ -238,7 +238,7 @@ namespace GoogleSheets
 		public bool MatchesExpression(IColumnExpression other)
 		{
 			bool result;
-			if (!ErrorContext.YP(GetAlias(), other.GetAlias()))
+			if (!ErrorContext.EqualsIC(GetAlias(), other.GetAlias()))
 			{
 				result = false;
 			}

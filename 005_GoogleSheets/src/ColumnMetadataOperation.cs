@@ -86,7 +86,7 @@ namespace GoogleSheets {
 			column.IsSearchable=ErrorContext.ToBool(row.GetEntry("info:required"),false);
 			column.Value=ErrorContext.YI(row.GetEntry("info:references"),"");
 			column.Alias=ErrorContext.YI(row.GetEntry("info:values"),"");
-			column.IsRequired=ErrorContext.YP(row.GetEntry("info:type"),"input");
+			column.IsRequired=ErrorContext.EqualsIC(row.GetEntry("info:type"),"input");
 			string[] extraKeys=row.GetNamesLike("other:*");
 			for(int index=0;index<extraKeys.Length;index+=1) {
 				string key=extraKeys[index];

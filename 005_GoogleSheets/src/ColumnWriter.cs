@@ -13,7 +13,7 @@ namespace GoogleSheets
         public override void Initialize(IRequestContext olEContext) {
             rowIndex = 1;
             // ReadAsNull fills blanks with null; any other mode fills them with "".
-            emptyValue = (ErrorContext.YP(olEContext.GetInput("NullValueMode"), "ReadAsNull")) ? null : "";
+            emptyValue = (ErrorContext.EqualsIC(olEContext.GetInput("NullValueMode"), "ReadAsNull")) ? null : "";
             // The count is one more than the given value, and 0 when none is given, which turns
             // off the padding below.
             columnCount = ErrorContext.ToInt(olEContext.GetInput("transform:colcount"), -1) + 1;

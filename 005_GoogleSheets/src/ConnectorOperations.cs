@@ -97,7 +97,7 @@ namespace GoogleSheets {
         {
             EvdeFen.Sql.SQLQuery[] slices = null;
             EvdeFen.Sql.SqlParser parser = query.GetQuery();
-            if (parser.GetStatementType() == EvdeFen.Sql.StatementType.SELECT && ErrorContext.YP(query.GetQuery().GetStatement().GetTableName(), "Sheets"))
+            if (parser.GetStatementType() == EvdeFen.Sql.StatementType.SELECT && ErrorContext.EqualsIC(query.GetQuery().GetStatement().GetTableName(), "Sheets"))
             {
                 EvdeFen.Sql.SqlQueryStatement select = query.GetQuery().GetSelect();
                 if (select.GetCriteria() != null)
@@ -160,7 +160,7 @@ namespace GoogleSheets {
 					if (column is EvdeFen.Sql.SqlFormulaColumn)
 					{
 						EvdeFen.Sql.SqlFormulaColumn formula = (EvdeFen.Sql.SqlFormulaColumn)column;
-						if (ErrorContext.YP(column.GetColumnName(), "EffectiveFormatBackgroundColor"))
+						if (ErrorContext.EqualsIC(column.GetColumnName(), "EffectiveFormatBackgroundColor"))
 						{
 							EvdeFen.Sql.SqlCollectionEnum<EvdeFen.Sql.SqlExpression> parameterEnumerator = formula.GetParameters().GetEnumerator();
 							try
@@ -271,11 +271,11 @@ namespace GoogleSheets {
 				SheetsConnection.RecordErrors(parameters, this.updateRows);
 				string[] columns = ErrorContext.aw(row.GetNames());
 				foreach (string column in columns) {
-					if (!ErrorContext.YP(column, "Id")) {
-						string cell = (ErrorContext.YP(orientation, "ROWS") ? (A1Range.ToColumnLetters(this.GetColumnOrdinal(column) - 1) + row.GetEntry("id")) :
+					if (!ErrorContext.EqualsIC(column, "Id")) {
+						string cell = (ErrorContext.EqualsIC(orientation, "ROWS") ? (A1Range.ToColumnLetters(this.GetColumnOrdinal(column) - 1) + row.GetEntry("id")) :
 							(A1Range.ToColumnLetters(ErrorContext.ToInt(row.GetEntry("id"), 0) - 1) + this.GetColumnOrdinal(column)));
 						string reference = "'" + this.GetSheetName() + "'!" + cell;
-						if (ErrorContext.YP(dbf.GetEntry("orientation"), "COLUMNS")) {
+						if (ErrorContext.EqualsIC(dbf.GetEntry("orientation"), "COLUMNS")) {
 							reference = "'" + this.GetSheetName() + "'!" + A1Range.ToColumnLetters(ErrorContext.PM(row.GetEntry("id")) - 1) + this.GetColumnOrdinal(column);
 						}
 						this.ExpandRangeIfNeeded(row, column);

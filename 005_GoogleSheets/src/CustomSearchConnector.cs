@@ -155,7 +155,7 @@ namespace GoogleSheets
 					// When isbyid is "true", the single xpathbyid path is used. Otherwise
 					// every numbered XPaths input is written, starting at 1 and stopping at the
 					// first empty one.
-					flag = !ErrorContext.YP(context.GetInput("isbyid"), "true");
+					flag = !ErrorContext.EqualsIC(context.GetInput("isbyid"), "true");
 					if (!flag)
 					{
 						writer.u(response,
@@ -294,7 +294,7 @@ namespace GoogleSheets
 				string[] strValue = ErrorContext.KY(variable, "=");
 
 				//Check if this is the one we are after.
-				if (ErrorContext.YP(name, strValue[0]))
+				if (ErrorContext.EqualsIC(name, strValue[0]))
 				{
 					strRetval = strValue[1];
 					break;

@@ -34,7 +34,7 @@ namespace GoogleSheets {
       }
 
       // Set whether or not we are using team drives
-      if(ErrorContext.YP(Config.GetInput("TeamDriveSupport"), "true")) {
+      if(ErrorContext.EqualsIC(Config.GetInput("TeamDriveSupport"), "true")) {
         TeamDriveSupport = true;
       }
 
@@ -51,7 +51,7 @@ namespace GoogleSheets {
       }
       Connection.SetAuthorization("Bearer " + AccessToken);
 
-      if(ErrorContext.YP(Config.GetInput("OfflineTestsTcl"), "true")) {
+      if(ErrorContext.EqualsIC(Config.GetInput("OfflineTestsTcl"), "true")) {
         Connection.Config("HostName=http://127.0.0.1:" + Config.GetInput("RandomTclServerPort"));
       }
 
@@ -60,7 +60,7 @@ namespace GoogleSheets {
       if(n > 0) { Connection.SetTimeout(n); }
 
       // Detect proxy settings, if indicated
-      if(ErrorContext.YP(Config.GetInput("proxy_auto"), "true")) {
+      if(ErrorContext.EqualsIC(Config.GetInput("proxy_auto"), "true")) {
         Connection.Config("RaiseProxyReadErrors=false");
         Connection.SetProxyAutoDetect(true);
       }
@@ -359,7 +359,7 @@ namespace GoogleSheets {
 
       bool discover = false;
       if(!ErrorContext.fY(context.GetInput("AllowFileDiscovery"))) {
-        discover = ErrorContext.YP(context.GetInput("AllowFileDiscovery"), "true");
+        discover = ErrorContext.EqualsIC(context.GetInput("AllowFileDiscovery"), "true");
       }
 
       string ptype = ErrorContext.YI(context.GetInput("Type"), "");
@@ -883,7 +883,7 @@ namespace GoogleSheets {
         context.AddOutput("AllowFileDiscovery",allow);
 
         if(x + 1 == Connection.GetPermissionCount() && !ErrorContext.fY(nextPageToken) && 
-           !ErrorContext.YP(nextPageToken, context.GetInput("OldPageToken"))
+           !ErrorContext.EqualsIC(nextPageToken, context.GetInput("OldPageToken"))
         ) {
           context.AddOutput("NextPageToken",  nextPageToken);
           context.AddOutput("ResultsSoFar",   (resultsSoFar).ToString());
@@ -964,7 +964,7 @@ namespace GoogleSheets {
         WriteFileMetadata(x); // Add resource to table
 
         if(x + 1 == Connection.GetResourceCount() && (!(resultsSoFar >= limit && limit != -1)) && !ErrorContext.fY(nextPageToken) && 
-           !ErrorContext.YP(nextPageToken, context.GetInput("OldPageToken"))
+           !ErrorContext.EqualsIC(nextPageToken, context.GetInput("OldPageToken"))
         ) {
           context.AddOutput("NextPageToken",  nextPageToken);
           context.AddOutput("ResultsSoFar",   (resultsSoFar).ToString());
@@ -1029,7 +1029,7 @@ namespace GoogleSheets {
         if(x + 1 == Connection.GetTeamDriveCount() && 
            (!(resultsSoFar >= limit && limit != -1)) && 
            !ErrorContext.fY(nextPageToken) && 
-           !ErrorContext.YP(nextPageToken, context.GetInput("OldPageToken"))
+           !ErrorContext.EqualsIC(nextPageToken, context.GetInput("OldPageToken"))
         ) {
           context.AddOutput("NextPageToken",  nextPageToken);
           context.AddOutput("ResultsSoFar",   (resultsSoFar).ToString());

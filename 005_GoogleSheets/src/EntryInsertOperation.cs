@@ -44,7 +44,7 @@ namespace GoogleSheets
 
 		/// <summary>
 		/// Builds a minimal Atom entry, leaving out every element whose input is empty. Text values
-		/// go through fD before being placed in the markup.
+		/// go through EscapeXml before being placed in the markup.
 		/// </summary>
 		public string BuildEntryXml(IRequestContext context)
 		{
@@ -59,11 +59,11 @@ namespace GoogleSheets
 			builder.bH("<entry xmlns='http://www.w3.org/2005/Atom'>");
 			if (!ErrorContext.fY(title))
 			{
-				builder.bH("<title>" + ErrorContext.fD(title) + "</title>");
+				builder.bH("<title>" + ErrorContext.EscapeXml(title) + "</title>");
 			}
 			if (!ErrorContext.fY(subtitle))
 			{
-				builder.bH("<subtitle>" + ErrorContext.fD(subtitle) + "</subtitle>");
+				builder.bH("<subtitle>" + ErrorContext.EscapeXml(subtitle) + "</subtitle>");
 			}
 			// The author element is written when either a name or an e-mail is present.
 			if (!ErrorContext.fY(authorName) || !ErrorContext.fY(authorEmail))
@@ -71,11 +71,11 @@ namespace GoogleSheets
 				builder.bH("<author>");
 				if (!ErrorContext.fY(authorName))
 				{
-					builder.bH("<name>" + ErrorContext.fD(authorName) + "</name>");
+					builder.bH("<name>" + ErrorContext.EscapeXml(authorName) + "</name>");
 				}
 				if (!ErrorContext.fY(authorEmail))
 				{
-					builder.bH("<email>" + ErrorContext.fD(authorEmail) + "</email>");
+					builder.bH("<email>" + ErrorContext.EscapeXml(authorEmail) + "</email>");
 				}
 				builder.bH("</author>");
 			}
@@ -83,7 +83,7 @@ namespace GoogleSheets
 			{
 				// The content type is lower-cased for the type attribute, as TEXT becomes "text".
 				// contenttype must be present whenever content is, or ToLower fails on null.
-				builder.bH("<content type='" + ErrorContext.fD(contentType.ToLower()) + "'>" + ErrorContext.fD(content) + "</content>");
+				builder.bH("<content type='" + ErrorContext.EscapeXml(contentType.ToLower()) + "'>" + ErrorContext.EscapeXml(content) + "</content>");
 			}
 			builder.bH("</entry>");
 			return builder.ToString();

@@ -99,7 +99,7 @@ namespace GoogleSheets
       if (null != RetryPaths && RetryPaths.Contains(path))
       {
         NotFoundError rule = this.RetryRules.K(this.RetryPaths.IndexOf(path));
-        if (ErrorContext.YP(rule.h(), "CONTAINS"))
+        if (ErrorContext.EqualsIC(rule.h(), "CONTAINS"))
         {
           if (-1 < value.IndexOf(rule.E()))
           {
@@ -151,7 +151,7 @@ namespace GoogleSheets
       }
       if (0 < settings.GetValueCount("errorretrypath") && settings.GetValueCount("errorretrypath") == settings.GetValueCount("errorretryvalue")) {
 		  string match = "EQUALS";
-		  if (!ErrorContext.fY(settings.GetEntry("retrymatch")) && ErrorContext.YP(settings.GetEntry("retrymatch"), "CONTAINS")) {
+		  if (!ErrorContext.fY(settings.GetEntry("retrymatch")) && ErrorContext.EqualsIC(settings.GetEntry("retrymatch"), "CONTAINS")) {
 			  match = "CONTAINS";
 		  }
 		  this.RetryRules = new GrowableList<NotFoundError>();

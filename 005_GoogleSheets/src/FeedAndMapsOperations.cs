@@ -113,7 +113,7 @@ namespace GoogleSheets
                             // followed by the closing tag is replaced, and an element whose old
                             // text differs from its serialized form will not be found.
                             insertURL = insertURL.Replace(links.oH(i) + "</content>", 
-                                ErrorContext.fD(currentOperationState.GetInput("content")) + "</content>");
+                                ErrorContext.EscapeXml(currentOperationState.GetInput("content")) + "</content>");
                         }
                     }
                     else
@@ -128,7 +128,7 @@ namespace GoogleSheets
                                 // tag is swapped for the new value, and an empty title input
                                 // leaves the entry untouched.
                                 insertURL = insertURL.Replace(links.oH(i) + "</title>", 
-                                    ErrorContext.fD(currentOperationState.GetInput("title")) + "</title>");
+                                    ErrorContext.EscapeXml(currentOperationState.GetInput("title")) + "</title>");
                             }
                         }
                         else
@@ -140,7 +140,7 @@ namespace GoogleSheets
                                 if (!doorExpression)
                                 {
                                     insertURL = insertURL.Replace(links.oH(i) + "</subtitle>", 
-                                       ErrorContext.fD(currentOperationState.GetInput("subtitle")) + "</subtitle>");   
+                                       ErrorContext.EscapeXml(currentOperationState.GetInput("subtitle")) + "</subtitle>");   
                                 }
                             }
                         }
@@ -836,7 +836,7 @@ namespace GoogleSheets
             entry.bH("<category scheme='" + KindSchemeUri + "' term='" + kind + "'></category>");
             // Only the title is passed through the helper before it goes into the element text;
             // the kind is not.
-            entry.bH("<title>" + ErrorContext.fD(title) + "</title>");
+            entry.bH("<title>" + ErrorContext.EscapeXml(title) + "</title>");
             entry.bH("</entry>");
             return entry.ToString();
         }
@@ -850,7 +850,7 @@ namespace GoogleSheets
             entry.bH("<?xml version=\"1.0\" encoding=\"UTF-8\"?>");
             // The etag is placed into the gd:etag attribute without escaping.
             entry.bH("<entry xmlns='" + AtomNamespace + "' xmlns:docs='" + DocsNamespace + "' xmlns:gd='" + GdNamespace + "' gd:etag='" + etag + "'>");
-            entry.bH("<title>" + ErrorContext.fD(title) + "</title>");
+            entry.bH("<title>" + ErrorContext.EscapeXml(title) + "</title>");
             entry.bH("</entry>");
             return entry.ToString();
         }
@@ -873,7 +873,7 @@ namespace GoogleSheets
             }
             else
             {
-                entry.bH("<gAcl:scope type='" + scopeType + "' value='" + ErrorContext.fD(scopeValue) + "'/>");
+                entry.bH("<gAcl:scope type='" + scopeType + "' value='" + ErrorContext.EscapeXml(scopeValue) + "'/>");
             }
             entry.bH("</entry>");
             return entry.ToString();

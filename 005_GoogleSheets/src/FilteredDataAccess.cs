@@ -232,7 +232,7 @@ namespace GoogleSheets
             else
             {
                 // A filter column written without a table qualifier matches any alias.
-                result = entry.GetTable() == null || ErrorContext.YP(entry.GetTable().GetAlias(), alias);
+                result = entry.GetTable() == null || ErrorContext.EqualsIC(entry.GetTable().GetAlias(), alias);
             }
             return result;
         }

@@ -129,9 +129,9 @@ builder.bH("<entry  xmlns='"+AtomNamespace+"' xmlns:gsx='"+ExtendedNamespace+"'>
 KeyEnumerator keys = values.F();
 while ( keys.HS() ){
 	string key = (string)keys.HQ();
-	// ErrorContext.fD is applied to both the element name and the value before they go into the
+	// ErrorContext.EscapeXml is applied to both the element name and the value before they go into the
 	// XML.
-	builder.bH("<gsx:"+ ErrorContext.fD(key)+">"+ErrorContext.fD(values.O(key).ToString())+"</gsx:"+ErrorContext.fD(key)+">");
+	builder.bH("<gsx:"+ ErrorContext.EscapeXml(key)+">"+ErrorContext.EscapeXml(values.O(key).ToString())+"</gsx:"+ErrorContext.EscapeXml(key)+">");
 	}
 builder.bH("</entry>");
 
@@ -148,12 +148,12 @@ builder.bH("<?xml version='1.0' encoding='UTF-8'?>");
 builder.bH("<entry  xmlns='"+AtomNamespace+"' xmlns:gs='"+SpreadsheetsNamespace+"'>\n");
 
 builder.bH("<id>");
-builder.bH(ErrorContext.fD(cellUrl));
+builder.bH(ErrorContext.EscapeXml(cellUrl));
 builder.bH("</id>\n");
 
-builder.bH("<link rel=\"edit\" type=\"application/atom+xml\" href=\"" + ErrorContext.fD(cellUrl)+ "\"/>\n");
+builder.bH("<link rel=\"edit\" type=\"application/atom+xml\" href=\"" + ErrorContext.EscapeXml(cellUrl)+ "\"/>\n");
 
-builder.bH("<gs:cell row='" + ErrorContext.fD(row) + "' col='" + ErrorContext.fD(column) + "' inputValue='"+ ErrorContext.fD(inputValue) + "'/>\n");
+builder.bH("<gs:cell row='" + ErrorContext.EscapeXml(row) + "' col='" + ErrorContext.EscapeXml(column) + "' inputValue='"+ ErrorContext.EscapeXml(inputValue) + "'/>\n");
 builder.bH("</entry>\n");
 
 
@@ -168,7 +168,7 @@ TextBuilder builder = new TextBuilder();
 builder.bH("<?xml version='1.0' encoding='UTF-8'?>");
 builder.bH("<feed xmlns='"+AtomNamespace + "' xmlns:batch='"+BatchNamespace + "' xmlns:gs='"+SpreadsheetsNamespace + "'>");
 builder.bH("<id>");
-builder.bH(ErrorContext.fD(feedUrl));
+builder.bH(ErrorContext.EscapeXml(feedUrl));
 
 
 
@@ -189,14 +189,14 @@ for(int index=0; index<cells.R();index++){
 	builder.bH("<batch:id>Row"+row + " Column" + column + "</batch:id>");
 	builder.bH("<batch:operation type=\"update\"/>");
 	builder.bH("<id>");
-	builder.bH(ErrorContext.fD(cellUrl));
+	builder.bH(ErrorContext.EscapeXml(cellUrl));
 	builder.bH("</id>");
 	builder.bH("<link rel=\"edit\" type=\"application/atom+xml\" href=\"");
-	builder.bH(ErrorContext.fD(cellUrl));
+	builder.bH(ErrorContext.EscapeXml(cellUrl));
 	builder.bH("\"/>");
 	// Unlike the cell URL and value, row and col are written here without passing through
-	// ErrorContext.fD.
-	builder.bH("<gs:cell row='" + row + "' col='" +  column + "' inputValue='"+ ErrorContext.fD(value) + "'/>\n");
+	// ErrorContext.EscapeXml.
+	builder.bH("<gs:cell row='" + row + "' col='" +  column + "' inputValue='"+ ErrorContext.EscapeXml(value) + "'/>\n");
 	builder.bH("</entry>");
 }
 builder.bH("</feed>");
@@ -211,10 +211,10 @@ TextBuilder builder = new TextBuilder();
 builder.bH("<entry xmlns=\"http://www.w3.org/2005/Atom\" xmlns:gs=\"http://schemas.google.com/spreadsheets/2006\">");
 // The title element is left out when the title is blank.
 if( ! ErrorContext.fY(title))
-	builder.bH("<title>" + ErrorContext.fD(title) + "</title>");
+	builder.bH("<title>" + ErrorContext.EscapeXml(title) + "</title>");
 
-builder.bH("<gs:rowCount>" + ErrorContext.fD(rowCount) + "</gs:rowCount>");
-builder.bH("<gs:colCount>" + ErrorContext.fD(columnCount) + "</gs:colCount>");
+builder.bH("<gs:rowCount>" + ErrorContext.EscapeXml(rowCount) + "</gs:rowCount>");
+builder.bH("<gs:colCount>" + ErrorContext.EscapeXml(columnCount) + "</gs:colCount>");
 builder.bH("</entry>");
 string xml = builder.ToString();
 return xml;

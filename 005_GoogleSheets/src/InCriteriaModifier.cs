@@ -57,7 +57,7 @@ namespace GoogleSheets {
 						filters.R(name.ToLower(),filter);
 					}
 				} else {
-					if(comparison==EvdeFen.Sql.ComparisonType.IN&&ErrorContext.YP(name,columnName)) {
+					if(comparison==EvdeFen.Sql.ComparisonType.IN&&ErrorContext.EqualsIC(name,columnName)) {
 						if(chunkSize>0) {
 							// inValues is an already-formatted chunk of IN items and is inserted
 							// as is.

@@ -49,7 +49,7 @@ namespace GoogleSheets {
         protected internal override string GetDummyName(Int32 index) {
             // Positions 0 and 1 are reserved, so index 2 is the first column; the "rows" test here
             // must match the Orientation input.
-            string rowID = ErrorContext.YP(orientation, "rows") ? A1Range.ToColumnLetters(index - 2) : "R" + (index - 2);
+            string rowID = ErrorContext.EqualsIC(orientation, "rows") ? A1Range.ToColumnLetters(index - 2) : "R" + (index - 2);
             return rowID;
         }
     }

@@ -16,7 +16,7 @@ namespace GoogleSheets
 
         public override void Initialize(IRequestContext olEContext) {
             hasHeader = ErrorContext.ToBool(olEContext.GetInput("header"), false);
-            isColumnOrientation = ErrorContext.YP(olEContext.GetInput("Orientation"), "columns");
+            isColumnOrientation = ErrorContext.EqualsIC(olEContext.GetInput("Orientation"), "columns");
             primaryKey = ErrorContext.YI(olEContext.GetInput("PrimaryKey"), "id");
             respectCase = ErrorContext.ToBool(olEContext.GetInput("transform:respectcase"), false);
             values = new ObjectMap();

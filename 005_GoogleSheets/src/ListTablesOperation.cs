@@ -355,7 +355,7 @@ namespace GoogleSheets {
                     {
                         // A definition matches either "SpreadsheetTitle_SheetTitle" or
                         // "SpreadsheetId_SheetTitle"; only the first matching sheet is used.
-                        if (ErrorContext.YP(definition.TargetName, sheet.SpreadsheetTitle + "_" + sheet.SheetTitle) || ErrorContext.YP(definition.TargetName, sheet.SpreadsheetId + "_" + sheet.SheetTitle))
+                        if (ErrorContext.EqualsIC(definition.TargetName, sheet.SpreadsheetTitle + "_" + sheet.SheetTitle) || ErrorContext.EqualsIC(definition.TargetName, sheet.SpreadsheetId + "_" + sheet.SheetTitle))
                         {
                             found = true;
                             sheet.TableName = tableName;
@@ -523,7 +523,7 @@ namespace GoogleSheets {
 		public override void ProcessRow(Item row)
 		{
 			nextPageToken = row.GetEntry("NextPageToken");
-			if (ErrorContext.YP(row.GetEntry("mimetype"), "application/vnd.google-apps.spreadsheet"))
+			if (ErrorContext.EqualsIC(row.GetEntry("mimetype"), "application/vnd.google-apps.spreadsheet"))
 			{
 				foundSpreadsheets.Add(row);
 			}

@@ -33,7 +33,7 @@ namespace GoogleSheets
 			{
 				// Only an AuthMode equal to "WEB" selects mode 0; an empty or any other value
 				// falls through to mode 1.
-				if (!ErrorContext.fY(authMode) && ErrorContext.YP(authMode, "WEB"))
+				if (!ErrorContext.fY(authMode) && ErrorContext.EqualsIC(authMode, "WEB"))
 				{
 					OAuthFlowRunner.F(this.tokens, a, true, 0);
 				}

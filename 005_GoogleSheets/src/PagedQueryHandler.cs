@@ -116,7 +116,7 @@ namespace GoogleSheets
                 {
                     // The paging marker is a field, not a data column, so it is never written as a
                     // column.
-                    if (!ErrorContext.YP(k, "rows@next"))
+                    if (!ErrorContext.EqualsIC(k, "rows@next"))
                     {
                         ConnectionHelpers.WriteColumnInfo(this.context, new EvdeFen.Sql.ColumnInfo(count++, this.tableName, this.tableName, k, k, ColumnFactory.X(header.GetTypeName(k)), header.GetLength(k)));
                     }

@@ -68,33 +68,33 @@ namespace GoogleSheets {
             return pwdProps.ToArray();
         }
         /// <summary>
-        /// Looks up a named built-in value. Names are tested one after another with ErrorContext.YP
+        /// Looks up a named built-in value. Names are tested one after another with ErrorContext.EqualsIC
         /// and the first match returns its value. An unknown name returns null, and so does a
         /// failed SNO lookup, so callers must handle null.
         /// </summary>
         public static string GetDefaultSetting(string s) {
-            if(ErrorContext.YP("Product",s)) return ProductName;
+            if(ErrorContext.EqualsIC("Product",s)) return ProductName;
             // This must stay equal to ProviderVersion.
-            if(ErrorContext.YP("Version",s)) return "19.0.7285.0";
+            if(ErrorContext.EqualsIC("Version",s)) return "19.0.7285.0";
             // "Datasource" maps to ProviderName, not to ProductName.
-            if(ErrorContext.YP("Datasource",s)) return ProviderName;
-            if(ErrorContext.YP("NodeId",s)) return NodeIdProvider.d();
-            if(ErrorContext.YP("HelpURL",s)) return "https://docs.example/help/RLE/ado/default.htm";
-            if(ErrorContext.YP("SKU",s)) return "RLE";
-            if(ErrorContext.YP("License",s)) return RuntimeLicenseChecker.s();
+            if(ErrorContext.EqualsIC("Datasource",s)) return ProviderName;
+            if(ErrorContext.EqualsIC("NodeId",s)) return NodeIdProvider.d();
+            if(ErrorContext.EqualsIC("HelpURL",s)) return "https://docs.example/help/RLE/ado/default.htm";
+            if(ErrorContext.EqualsIC("SKU",s)) return "RLE";
+            if(ErrorContext.EqualsIC("License",s)) return RuntimeLicenseChecker.s();
             // This is the path of the assembly that holds this code, read at the time of the call.
-            if(ErrorContext.YP("Location",s)) return System.Reflection.Assembly.GetExecutingAssembly().Location;
+            if(ErrorContext.EqualsIC("Location",s)) return System.Reflection.Assembly.GetExecutingAssembly().Location;
             // This reports the common language runtime version through Environment.Version, not
             // the target framework version.
-            if(ErrorContext.YP("Environment",s)) return Environment.Version.ToString();
-            if(ErrorContext.YP("DataSyncVersion",s)) return "Starter";
-            if(ErrorContext.YP("DataSyncCategory",s)) return "Source";
-            if(ErrorContext.YP("AppCfg",s)) return "OAUTH_WEB";
-            if(ErrorContext.YP("DefaultLocation",s)) return GetDefaultSchemaLocation();
-            if(ErrorContext.YP("RealDB",s)) return "false";
+            if(ErrorContext.EqualsIC("Environment",s)) return Environment.Version.ToString();
+            if(ErrorContext.EqualsIC("DataSyncVersion",s)) return "Starter";
+            if(ErrorContext.EqualsIC("DataSyncCategory",s)) return "Source";
+            if(ErrorContext.EqualsIC("AppCfg",s)) return "OAUTH_WEB";
+            if(ErrorContext.EqualsIC("DefaultLocation",s)) return GetDefaultSchemaLocation();
+            if(ErrorContext.EqualsIC("RealDB",s)) return "false";
             // Any exception from the license call is swallowed here and reported as null, so a
             // failure never reaches the caller.
-            if(ErrorContext.YP("SNO",s)) 
+            if(ErrorContext.EqualsIC("SNO",s)) 
             {
                 try 
                 { 

@@ -98,7 +98,7 @@ namespace GoogleSheets
 					string str = this.ordinalToName.m(nIndex);
 					// Empty ordinals are skipped; the paging marker and the key were already
 					// handled.
-					if (!ErrorContext.YP(str, "rows@next") && !ErrorContext.YP(str, this.primaryKey) && str != null)
+					if (!ErrorContext.EqualsIC(str, "rows@next") && !ErrorContext.EqualsIC(str, this.primaryKey) && str != null)
 					{
 						WriteColumn(a, this.registry.GetColumns().m(str), nIndex);
 					}
@@ -110,7 +110,7 @@ namespace GoogleSheets
 				for (int nIndex = 0; nIndex < parent.Length; nIndex++)
 				{
 					string str = parent[nIndex];
-					if (!ErrorContext.YP(str, "rows@next") && !ErrorContext.YP(str, this.primaryKey))
+					if (!ErrorContext.EqualsIC(str, "rows@next") && !ErrorContext.EqualsIC(str, this.primaryKey))
 					{
 						WriteColumn(a, this.registry.GetColumns().m(str), this.nameToOrdinal.m(str));
 					}
@@ -122,9 +122,9 @@ namespace GoogleSheets
 		{
 			context.GetOutputItem().Remove(null);
 			// The "none" scheme forces every column to string.
-			string typeDetected = ErrorContext.YP(this.typeDetectionScheme, "none") ? "string" : column.GetTypeName();
+			string typeDetected = ErrorContext.EqualsIC(this.typeDetectionScheme, "none") ? "string" : column.GetTypeName();
 			string sColumnName = this.useSimpleNames ? ErrorContext.fH(column.GetName()) : column.GetName();
-			if (ErrorContext.YP(sColumnName, this.primaryKey))
+			if (ErrorContext.EqualsIC(sColumnName, this.primaryKey))
 			{
 				context.AddOutput("ColumnName", sColumnName);
 				// The key column always gets ordinal 1, whatever ordinal was passed in.

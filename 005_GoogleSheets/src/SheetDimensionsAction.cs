@@ -25,7 +25,7 @@ namespace GoogleSheets {
             json.h("/json/requests[0]/updateSheetProperties/fields", "gridProperties.columnCount,gridProperties.rowCount", CategoryCatalog<CategoryKind>.G);
             // With ROWS orientation the counts are used as given; any other value swaps them, so
             // rows and columns trade places.
-            if (ErrorContext.YP(sOrientation, "ROWS")) {
+            if (ErrorContext.EqualsIC(sOrientation, "ROWS")) {
                 json.p("/json/requests[0]/updateSheetProperties/properties/gridProperties/columnCount", sColumnCount);
                 json.p("/json/requests[0]/updateSheetProperties/properties/gridProperties/rowCount", sRowCount);
             } else {

@@ -174,7 +174,7 @@ namespace GoogleSheets
 
       // The setup must run in order: resolve the range from the table name, load the table info,
       // then apply the table's own range, which can replace the one just resolved.
-      if (ErrorContext.fY(base.M) || ErrorContext.YP(base.M, "sheets") || isProcedure)
+      if (ErrorContext.fY(base.M) || ErrorContext.EqualsIC(base.M, "sheets") || isProcedure)
       {
         return;
       }
@@ -265,7 +265,7 @@ namespace GoogleSheets
         while (names.HS())
         {
           string name = (string)names.HQ();
-          check = ErrorContext.YP("Id", name);
+          check = ErrorContext.EqualsIC("Id", name);
 
           if (!check)
           {
@@ -512,7 +512,7 @@ namespace GoogleSheets
 
       if (ordinal == -1)
       {
-        if (ErrorContext.YP(dbf.GetEntry("orientation"), "COLUMNS"))
+        if (ErrorContext.EqualsIC(dbf.GetEntry("orientation"), "COLUMNS"))
         {
           // In COLUMNS orientation, everything after the first character of the column name is
           // parsed as a number.
@@ -549,7 +549,7 @@ namespace GoogleSheets
 
         // Columns and rows swap roles in COLUMNS orientation. Sizes reported as -1 (unknown) never
         // count as fitting, so they also trigger an expansion.
-        check = (!ErrorContext.YP(orientation, "ROWS") || columnIndex + 1 <= GetColumnCount() && rowId <= GetRowCount()) && (!ErrorContext.YP(orientation, "COLUMNS") || columnIndex + 1 <= GetRowCount() && rowId <= GetColumnCount());
+        check = (!ErrorContext.EqualsIC(orientation, "ROWS") || columnIndex + 1 <= GetColumnCount() && rowId <= GetRowCount()) && (!ErrorContext.EqualsIC(orientation, "COLUMNS") || columnIndex + 1 <= GetRowCount() && rowId <= GetColumnCount());
 
         if (!check)
         {

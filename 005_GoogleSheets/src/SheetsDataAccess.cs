@@ -197,13 +197,13 @@ namespace GoogleSheets {
 				return -1;
 			Item byId = new Item();
 			if (statement.GetCriteria() is SqlCriteria) Criteria(statement.GetCriteria(), byId);
-			foreach (string key in byId.GetNames()) if (ErrorContext.YP(key, "Id")) return -1;
+			foreach (string key in byId.GetNames()) if (ErrorContext.EqualsIC(key, "Id")) return -1;
 			SqlSelectStatement select = new SqlSelectStatement();
 			select.SetTable((SqlTable)statement.GetTable().Clone());
 			select.GetColumns().Add(new SqlWildcardColumn());
 			select.SetCriteria(statement.GetCriteria() == null ? null : (SqlConditionNode)statement.GetCriteria().Clone());
 			IResultSet result = new SqlMemoryQuery(this, true, false).ExecuteQuery(new SQLQuery(new SqlParser(select), sqlQuery.GetCommandType(), sqlQuery.GetQueryId(), sqlQuery.GetBatchId()), parameters, behavior);
-			int id = Array.FindIndex(result.GetMetadata(), c => ErrorContext.YP(c.GetColumnName(), "Id"));
+			int id = Array.FindIndex(result.GetMetadata(), c => ErrorContext.EqualsIC(c.GetColumnName(), "Id"));
 			string name = statement.GetTableName() + "#Temp";
 			ResultInfoReader tables = connection.v();
 			tables.X(name);

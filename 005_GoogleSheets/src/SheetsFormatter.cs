@@ -14,7 +14,7 @@ namespace GoogleSheets {
         public static string BuildRangeA1(string orientation, Int32 start, Int32 end) {
             string sc = "";
             start++;
-            bool bcR = ErrorContext.YP(orientation, "rows");
+            bool bcR = ErrorContext.EqualsIC(orientation, "rows");
             sc = sc + (bcR ? "A" + start : ToColumnLetters(start - 1) + "1") + ":";
             if (end > 0) {
               sc = sc + (bcR ? "" + end : ToColumnLetters(end - 1));

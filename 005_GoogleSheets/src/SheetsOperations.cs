@@ -28,7 +28,7 @@ namespace GoogleSheets {
 			int index = 0;
 			foreach (Item row in rowsToSend) {
 				foreach (string column in row.GetNames()) {
-					if (ErrorContext.YP(column, "Id")) continue;
+					if (ErrorContext.EqualsIC(column, "Id")) continue;
 					string value = row.GetEntry(column);
 					if (value == null) continue;
 					batch.h("/json/values[" + index + "][" + (this.GetColumnOrdinal(column) - 1) + "]", ConnectionHelpers.FormatDate(dbf, value), CategoryCatalog<CategoryKind>.G);
@@ -77,7 +77,7 @@ namespace GoogleSheets {
 			for (int i = 0; i < ids.Length; i++) places[i] = ErrorContext.PM(ids[i]);
 			Array.Sort(places);
 			Array.Reverse(places);
-			string dimension = ErrorContext.YP(dbf.GetEntry("Orientation"), "COLUMNS") ? "COLUMNS" : "ROWS";
+			string dimension = ErrorContext.EqualsIC(dbf.GetEntry("Orientation"), "COLUMNS") ? "COLUMNS" : "ROWS";
 			BatchBuilder batch = new BatchBuilder();
 			for (int i = 0; i < places.Length; i++) {
 				string path = "/json/requests[" + i + "]/deleteDimension/range/";

@@ -1086,7 +1086,7 @@ namespace GoogleSheets
 							int num = 0;
 							while (num < columns.A())
 							{
-								flag = ErrorContext.YP(columns.W(num).GetColumnName(), current.GetColumnName());
+								flag = ErrorContext.EqualsIC(columns.W(num).GetColumnName(), current.GetColumnName());
 								if (flag)
 								{
 									flag2 = true;
@@ -1444,7 +1444,7 @@ namespace GoogleSheets
 			if (!flag)
 			{
 				text = column.GetExtraInfo(extraInfoName);
-				flag = ErrorContext.YP(text, columnName);
+				flag = ErrorContext.EqualsIC(text, columnName);
 				if (!flag)
 				{
 					request.AddEntry("elementmap:path#", pathPrefix + text);
@@ -1802,7 +1802,7 @@ namespace GoogleSheets
 			script.bH(SqlApiHelpers.BuildMethodScript("GET", getOperation));
 			// Tables of type VIEW get only the GET method. POST, MERGE, DELETE and GETDELETED are
 			// written only for other table types.
-			flag3 = !ErrorContext.YP(table.GetTableType(), "VIEW");
+			flag3 = !ErrorContext.EqualsIC(table.GetTableType(), "VIEW");
 			if (flag3)
 			{
 				script.bH(SqlApiHelpers.BuildMethodScript("POST", postOperation));
@@ -1838,7 +1838,7 @@ namespace GoogleSheets
 			array[4] = sizeAttributes;
 			array[5] = text4;
 			array[6] = text5;
-			array[7] = ErrorContext.fD(ErrorContext.YI(column.GetDescription(), ""));
+			array[7] = ErrorContext.EscapeXml(ErrorContext.YI(column.GetDescription(), ""));
 			array[8] = attributes.ToString();
 			string result = string.Format(format, array);
 			return result;
@@ -1868,7 +1868,7 @@ namespace GoogleSheets
 			string text = "";
 			// Views get no readonly attribute. For any other table type the attribute is always
 			// written, either true or false.
-			bool flag = !ErrorContext.YP(tableType, "VIEW");
+			bool flag = !ErrorContext.EqualsIC(tableType, "VIEW");
 			string result;
 			if (flag)
 			{
@@ -1897,7 +1897,7 @@ namespace GoogleSheets
 				if (flag)
 				{
 					string extraInfo = column.GetExtraInfo(text);
-					builder.bH(" " + text.ToLower() + "=\"" + ErrorContext.fD(extraInfo) + "\"");
+					builder.bH(" " + text.ToLower() + "=\"" + ErrorContext.EscapeXml(extraInfo) + "\"");
 				}
 			}
 		}
@@ -1913,7 +1913,7 @@ namespace GoogleSheets
 				if (flag)
 				{
 					string extraInfo = table.GetExtraInfo(text);
-					builder.bH(" " + text.ToLower() + "=\"" + ErrorContext.fD(extraInfo) + "\"");
+					builder.bH(" " + text.ToLower() + "=\"" + ErrorContext.EscapeXml(extraInfo) + "\"");
 				}
 			}
 		}
@@ -1955,7 +1955,7 @@ namespace GoogleSheets
 				if (flag)
 				{
 					SqlCriteria sqlCriteria = (SqlCriteria)expression;
-					flag = (sqlCriteria.GetLeft() is SqlGeneralColumn && ErrorContext.YP(((SqlGeneralColumn)sqlCriteria.GetLeft()).GetColumnName(), columnName) && sqlCriteria.GetRight() is SqlExpressionList && sqlCriteria.GetOperator() == ComparisonType.IN);
+					flag = (sqlCriteria.GetLeft() is SqlGeneralColumn && ErrorContext.EqualsIC(((SqlGeneralColumn)sqlCriteria.GetLeft()).GetColumnName(), columnName) && sqlCriteria.GetRight() is SqlExpressionList && sqlCriteria.GetOperator() == ComparisonType.IN);
 					if (flag)
 					{
 						SqlExpression[] exprList = ((SqlExpressionList)sqlCriteria.GetRight()).GetExprList();
@@ -1999,7 +1999,7 @@ namespace GoogleSheets
 				if (flag)
 				{
 					SqlCriteria sqlCriteria = (SqlCriteria)expression;
-					flag = (sqlCriteria.GetLeft() is SqlGeneralColumn && ErrorContext.YP(((SqlGeneralColumn)sqlCriteria.GetLeft()).GetColumnName(), columnName) && sqlCriteria.GetRight() is SqlExpressionList && sqlCriteria.GetOperator() == ComparisonType.IN);
+					flag = (sqlCriteria.GetLeft() is SqlGeneralColumn && ErrorContext.EqualsIC(((SqlGeneralColumn)sqlCriteria.GetLeft()).GetColumnName(), columnName) && sqlCriteria.GetRight() is SqlExpressionList && sqlCriteria.GetOperator() == ComparisonType.IN);
 					if (flag)
 					{
 						SqlExpression[] exprList = ((SqlExpressionList)sqlCriteria.GetRight()).GetExprList();
@@ -2510,7 +2510,7 @@ namespace GoogleSheets
 		}
 		public static ComparisonType ParseComparisonType(string value)
 		{
-			bool flag = ErrorContext.YP(value, "<");
+			bool flag = ErrorContext.EqualsIC(value, "<");
 			ComparisonType result;
 			if (flag)
 			{
@@ -2518,77 +2518,77 @@ namespace GoogleSheets
 			}
 			else
 			{
-				flag = ErrorContext.YP(value, "<=");
+				flag = ErrorContext.EqualsIC(value, "<=");
 				if (flag)
 				{
 					result = ComparisonType.SMALLER_EQUAL;
 				}
 				else
 				{
-					flag = ErrorContext.YP(value, "=");
+					flag = ErrorContext.EqualsIC(value, "=");
 					if (flag)
 					{
 						result = ComparisonType.EQUAL;
 					}
 					else
 					{
-						flag = ErrorContext.YP(value, ">=");
+						flag = ErrorContext.EqualsIC(value, ">=");
 						if (flag)
 						{
 							result = ComparisonType.BIGGER_EQUAL;
 						}
 						else
 						{
-							flag = ErrorContext.YP(value, ">");
+							flag = ErrorContext.EqualsIC(value, ">");
 							if (flag)
 							{
 								result = ComparisonType.BIGGER;
 							}
 							else
 							{
-								flag = ErrorContext.YP(value, "!=");
+								flag = ErrorContext.EqualsIC(value, "!=");
 								if (flag)
 								{
 									result = ComparisonType.NOT_EQUAL;
 								}
 								else
 								{
-									flag = ErrorContext.YP(value, "LIKE");
+									flag = ErrorContext.EqualsIC(value, "LIKE");
 									if (flag)
 									{
 										result = ComparisonType.LIKE;
 									}
 									else
 									{
-										flag = ErrorContext.YP(value, "NOT_IN");
+										flag = ErrorContext.EqualsIC(value, "NOT_IN");
 										if (flag)
 										{
 											result = ComparisonType.NOT_IN;
 										}
 										else
 										{
-											flag = ErrorContext.YP(value, "CONTAINS");
+											flag = ErrorContext.EqualsIC(value, "CONTAINS");
 											if (flag)
 											{
 												result = ComparisonType.CONTAINS;
 											}
 											else
 											{
-												flag = ErrorContext.YP(value, "IN");
+												flag = ErrorContext.EqualsIC(value, "IN");
 												if (flag)
 												{
 													result = ComparisonType.IN;
 												}
 												else
 												{
-													flag = ErrorContext.YP(value, "IS");
+													flag = ErrorContext.EqualsIC(value, "IS");
 													if (flag)
 													{
 														result = ComparisonType.IS;
 													}
 													else
 													{
-														flag = ErrorContext.YP(value, "IS_NOT");
+														flag = ErrorContext.EqualsIC(value, "IS_NOT");
 														if (flag)
 														{
 															result = ComparisonType.IS_NOT;

@@ -61,7 +61,7 @@ namespace GoogleSheets {
 		/// <summary>The component's settings: Timeout, TransferredRequest (the raw request and response kept) and CloseStreamAfterTransfer; others go to the component base.</summary>
 		protected internal virtual string ResolveSetting(RequestArguments args) {
 			if (args.p("Timeout")) { if (args.O()) return "" + timeout; timeout = args.C(); return ""; }
-			if (args.p("TransferredRequest")) { if (args.O()) return keepRaw ? "on" : "off"; keepRaw = ErrorContext.YP(args.I(), "on") || args.L(); return ""; }
+			if (args.p("TransferredRequest")) { if (args.O()) return keepRaw ? "on" : "off"; keepRaw = ErrorContext.EqualsIC(args.I(), "on") || args.L(); return ""; }
 			if (args.p("CloseStreamAfterTransfer")) { if (args.O()) return "" + closeStreams; closeStreams = args.L(); return ""; }
 			return ApplySetting(args);
 		}

@@ -27,8 +27,8 @@ namespace GoogleSheets {
 			int eq = setting == null ? -1 : setting.IndexOf('=');
 			if (eq < 0) return "";
 			string name = setting.Substring(0, eq).Trim(), value = setting.Substring(eq + 1);
-			if (ErrorContext.YP(name, "HasXPath")) return ErrorContext.fx(Resolve(value) != null);
-			if (ErrorContext.YP(name, "CustomNamespace")) {
+			if (ErrorContext.EqualsIC(name, "HasXPath")) return ErrorContext.fx(Resolve(value) != null);
+			if (ErrorContext.EqualsIC(name, "CustomNamespace")) {
 				int colon = value.IndexOf(':');
 				if (colon > 0) namespaces[value.Substring(0, colon)] = value.Substring(colon + 1);
 			}

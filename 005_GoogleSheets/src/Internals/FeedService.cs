@@ -88,7 +88,7 @@ namespace GoogleSheets {
 			if (headers != null) foreach (DictionaryEntry header in headers) {
 				string name = Convert.ToString(header.Key, CultureInfo.InvariantCulture);
 				string value = Convert.ToString(header.Value, CultureInfo.InvariantCulture);
-				if (ErrorContext.YP(name, "Content-Type")) contentType = value;
+				if (ErrorContext.EqualsIC(name, "Content-Type")) contentType = value;
 				else request.Headers[name] = value;
 			}
 			byte[] data = !ErrorContext.fY(localFile) ? File.ReadAllBytes(localFile) : ErrorContext.fY(body) ? null : Encoding.UTF8.GetBytes(body);

@@ -126,7 +126,7 @@ namespace GoogleSheets {
 			if (ErrorContext.fY(setting) || certificate == null) return false;
 			if (setting.Trim() == "*") return true;
 			string wanted = setting.Replace(" ", "").Replace(":", "");
-			return ErrorContext.YP(new X509Certificate2(certificate).Thumbprint, wanted);
+			return ErrorContext.EqualsIC(new X509Certificate2(certificate).Thumbprint, wanted);
 		}
 	}
 }

@@ -81,7 +81,7 @@ namespace GoogleSheets {
 				int eq = pair.IndexOf('=');
 				if (eq <= 0) continue;
 				string t = pair.Substring(0, eq).Trim();
-				if (t == "*" || ErrorContext.YP(t, table)) pairs.Add(new PseudoColumnInfo(t, pair.Substring(eq + 1).Trim()));
+				if (t == "*" || ErrorContext.EqualsIC(t, table)) pairs.Add(new PseudoColumnInfo(t, pair.Substring(eq + 1).Trim()));
 			}
 			return pairs;
 		}
@@ -89,7 +89,7 @@ namespace GoogleSheets {
 		public static bool ContainsPseudoColumn(ExpressionList<PseudoColumnInfo> pairs, string column) {
 			for (int i = 0; i < pairs.GetCount(); i++) {
 				string name = pairs.ItemAt(i).Column;
-				if (name == "*" || ErrorContext.YP(name, column)) return true;
+				if (name == "*" || ErrorContext.EqualsIC(name, column)) return true;
 			}
 			return false;
 		}
@@ -171,7 +171,7 @@ namespace GoogleSheets {
 		/// <summary>The place of the column with a name or alias, or -1.</summary>
 		public int IndexOf(string name, string alias) {
 			for (int i = 0; i < columns.Count; i++) {
-				if (ErrorContext.YP(columns[i].GetColumnName(), name) || (alias != null && ErrorContext.YP(columns[i].GetColumnName(), alias))) return i;
+				if (ErrorContext.EqualsIC(columns[i].GetColumnName(), name) || (alias != null && ErrorContext.EqualsIC(columns[i].GetColumnName(), alias))) return i;
 			}
 			return -1;
 		}
@@ -193,7 +193,7 @@ namespace GoogleSheets {
 			System.Text.RegularExpressions.Regex like = new System.Text.RegularExpressions.Regex("^" + System.Text.RegularExpressions.Regex.Escape(pattern).Replace("%", ".*").Replace("_", ".") + "$",
 				System.Text.RegularExpressions.RegexOptions.IgnoreCase | System.Text.RegularExpressions.RegexOptions.Singleline);
 			columns.RemoveAll(delegate(ColumnInfo column) {
-				string value = ErrorContext.YP(property, "SchemaName") ? column.GetSchemaName() : ErrorContext.YP(property, "TableName") ? column.GetTableName() : column.GetColumnName();
+				string value = ErrorContext.EqualsIC(property, "SchemaName") ? column.GetSchemaName() : ErrorContext.EqualsIC(property, "TableName") ? column.GetTableName() : column.GetColumnName();
 				return value == null || !like.IsMatch(value);
 			});
 		}

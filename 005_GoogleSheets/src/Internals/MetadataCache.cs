@@ -121,7 +121,7 @@ namespace GoogleSheets {
 			bool complete = Complete(kind, catalog, schema);
 			if (!kept.TryGetValue(m(catalog, schema, null), out all)) return complete ? new TableInfo[0] : null;
 			if (table == null) return complete ? all : null;
-			TableInfo one = Array.Find(all, delegate(TableInfo t) { return ErrorContext.YP(t.GetTableName(), table); });
+			TableInfo one = Array.Find(all, delegate(TableInfo t) { return ErrorContext.EqualsIC(t.GetTableName(), table); });
 			return one != null ? new TableInfo[] { one } : complete ? new TableInfo[0] : null;
 		}
 
@@ -131,7 +131,7 @@ namespace GoogleSheets {
 			List<TableInfo> all = new List<TableInfo>();
 			if (kept.TryGetValue(m(catalog, schema, null), out old))
 				foreach (TableInfo t in old)
-					if (Array.Find(values, delegate(TableInfo v) { return ErrorContext.YP(v.GetTableName(), t.GetTableName()); }) == null) all.Add(t);
+					if (Array.Find(values, delegate(TableInfo v) { return ErrorContext.EqualsIC(v.GetTableName(), t.GetTableName()); }) == null) all.Add(t);
 			all.AddRange(values);
 			kept[m(catalog, schema, null)] = all.ToArray();
 		}
@@ -142,7 +142,7 @@ namespace GoogleSheets {
 				bool complete = Complete(MetadataKind.Procedures, catalog, schema);
 				if (!procedures.TryGetValue(m(catalog, schema, null), out all)) return complete ? new SpInfo[0] : null;
 				if (procedure == null) return complete ? all : null;
-				SpInfo one = Array.Find(all, delegate(SpInfo s) { return ErrorContext.YP(s.GetProcedureName(), procedure); });
+				SpInfo one = Array.Find(all, delegate(SpInfo s) { return ErrorContext.EqualsIC(s.GetProcedureName(), procedure); });
 				return one != null ? new SpInfo[] { one } : complete ? new SpInfo[0] : null;
 			}
 		}
@@ -153,7 +153,7 @@ namespace GoogleSheets {
 				List<SpInfo> all = new List<SpInfo>();
 				if (procedures.TryGetValue(m(catalog, schema, null), out old))
 					foreach (SpInfo s in old)
-						if (Array.Find(values, delegate(SpInfo v) { return ErrorContext.YP(v.GetProcedureName(), s.GetProcedureName()); }) == null) all.Add(s);
+						if (Array.Find(values, delegate(SpInfo v) { return ErrorContext.EqualsIC(v.GetProcedureName(), s.GetProcedureName()); }) == null) all.Add(s);
 				all.AddRange(values);
 				procedures[m(catalog, schema, null)] = all.ToArray();
 			}
@@ -192,7 +192,7 @@ namespace GoogleSheets {
 			System.Text.StringBuilder text = new System.Text.StringBuilder();
 			List<string> secrets = new List<string>(ProviderSettings.GetSecretPropertyNames());
 			foreach (string name in ListConnectionPropertyNames()) {
-				if (!includeSecrets && secrets.Exists(delegate(string s) { return ErrorContext.YP(ErrorContext.SpacelessNormalize(s), name); })) continue;
+				if (!includeSecrets && secrets.Exists(delegate(string s) { return ErrorContext.EqualsIC(ErrorContext.SpacelessNormalize(s), name); })) continue;
 				text.Append(name).Append('=').Append(GetConnectionProperty(name)).Append(';');
 			}
 			return text.ToString();

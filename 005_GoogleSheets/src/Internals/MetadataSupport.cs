@@ -42,7 +42,7 @@ namespace GoogleSheets {
 		public SchemaInfo[] GetSchemas(string catalog) {
 			SchemaInfo[] schemas = GetDataAccess().GetSchemas(catalog);
 			if (schemas.Length > 0) return schemas;
-			if (!ErrorContext.fY(catalog) && !ErrorContext.YP(catalog, GetCatalogName())) return schemas;
+			if (!ErrorContext.fY(catalog) && !ErrorContext.EqualsIC(catalog, GetCatalogName())) return schemas;
 			return new SchemaInfo[] { new SchemaInfo(GetCatalogName(), GetSchemaName(), null) };
 		}
 
@@ -50,7 +50,7 @@ namespace GoogleSheets {
 		public TableInfoList GetTables(string catalog, string schema, string table, string[] types, TableListOptions options) {
 			TableInfoList tables = new TableInfoList();
 			foreach (TableInfo info in GetTables(catalog, schema, table)) {
-				if (types != null && types.Length > 0 && Array.FindIndex(types, delegate(string t) { return ErrorContext.YP(t, info.GetTableType()); }) < 0) continue;
+				if (types != null && types.Length > 0 && Array.FindIndex(types, delegate(string t) { return ErrorContext.EqualsIC(t, info.GetTableType()); }) < 0) continue;
 				tables.Add(info);
 			}
 			if (options != null && options.sort) tables.Sort();
@@ -331,7 +331,7 @@ namespace GoogleSheets {
 		public IndexInfoList(IndexInfo[] values) : base(values) { }
 		public IndexInfo GetIndex(int i) { return items[i]; }
 		protected override string Field(IndexInfo item, string property) {
-			return ErrorContext.YP(property, "SchemaName") ? item.GetSchemaName() : ErrorContext.YP(property, "TableName") ? item.GetTableName() : item.GetIndexName();
+			return ErrorContext.EqualsIC(property, "SchemaName") ? item.GetSchemaName() : ErrorContext.EqualsIC(property, "TableName") ? item.GetTableName() : item.GetIndexName();
 		}
 	}
 
@@ -339,7 +339,7 @@ namespace GoogleSheets {
 		public ProcedureInfoList(SpInfo[] values) : base(values) { }
 		public SpInfo GetProcedure(int i) { return items[i]; }
 		protected override string Field(SpInfo item, string property) {
-			return ErrorContext.YP(property, "SchemaName") ? item.GetSchemaName() : ErrorContext.YP(property, "ProcedureType") ? item.GetProcedureType() : item.GetProcedureName();
+			return ErrorContext.EqualsIC(property, "SchemaName") ? item.GetSchemaName() : ErrorContext.EqualsIC(property, "ProcedureType") ? item.GetProcedureType() : item.GetProcedureName();
 		}
 	}
 
@@ -348,7 +348,7 @@ namespace GoogleSheets {
 		public SpParameterInfo GetParameter(int i) { return items[i]; }
 		public static implicit operator ParameterInfoList(SpParameterInfo[] values) { return new ParameterInfoList(values); }
 		protected override string Field(SpParameterInfo item, string property) {
-			return ErrorContext.YP(property, "SchemaName") ? item.GetSchemaName() : ErrorContext.YP(property, "ProcedureName") ? item.GetProcedureName() : item.GetParameterName();
+			return ErrorContext.EqualsIC(property, "SchemaName") ? item.GetSchemaName() : ErrorContext.EqualsIC(property, "ProcedureName") ? item.GetProcedureName() : item.GetParameterName();
 		}
 	}
 

@@ -70,7 +70,7 @@ namespace GoogleSheets {
 
 		public static void F(IOAuthSettings tokens, IRequestContext context, bool throwOnError, int mode) {
 			StringBuilder form = new StringBuilder();
-			if (ErrorContext.YP(tokens.GetGrant(), "refresh")) {
+			if (ErrorContext.EqualsIC(tokens.GetGrant(), "refresh")) {
 				Add(form, "refresh_token", Required(tokens.RefreshToken, "OAuthRefreshToken"));
 				Add(form, "grant_type", "refresh_token");
 			} else {

@@ -58,7 +58,7 @@ namespace GoogleSheets {
 		public TableInfo GetTable(int index) { return items[index]; }
 		/// <summary>Orders the tables by name.</summary>
 		public void Sort() { items.Sort(delegate(TableInfo a, TableInfo b) { return string.Compare(a.GetTableName(), b.GetTableName(), StringComparison.OrdinalIgnoreCase); }); }
-		protected override string Field(TableInfo t, string property) { return ErrorContext.YP(property, "SchemaName") ? t.GetSchemaName() : t.GetTableName(); }
+		protected override string Field(TableInfo t, string property) { return ErrorContext.EqualsIC(property, "SchemaName") ? t.GetSchemaName() : t.GetTableName(); }
 		public static implicit operator TableInfoList(TableInfo[] items) { return new TableInfoList(items); }
 	}
 

@@ -25,7 +25,7 @@ namespace GoogleSheets {
 		public void F(bool value) { }
 		/// <summary>The format of the responses: JSON only.</summary>
 		public void dc(string format) {
-			if (!ErrorContext.YP(format, "json")) throw new ApiException("500", "Only JSON responses are read, not " + format + ".");
+			if (!ErrorContext.EqualsIC(format, "json")) throw new ApiException("500", "Only JSON responses are read, not " + format + ".");
 		}
 
 		/// <summary>The reader of error responses, and the response headers.</summary>

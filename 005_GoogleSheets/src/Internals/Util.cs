@@ -15,7 +15,6 @@ namespace GoogleSheets {
 		public static bool IsNullOrEmpty(string value) { return string.IsNullOrEmpty(value); }
 		public static bool IsEmpty(string value) { return string.IsNullOrEmpty(value); }
 
-		public static bool YP(string a, string b) { return string.Equals(a, b, StringComparison.OrdinalIgnoreCase); }
 		public static bool EqualsIC(string a, string b) { return string.Equals(a, b, StringComparison.OrdinalIgnoreCase); }
 		public static bool Eq(string a, string b) { return string.Equals(a, b, StringComparison.OrdinalIgnoreCase); }
 
@@ -78,7 +77,6 @@ namespace GoogleSheets {
 			if (value == null) return null;
 			return value.Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("\"", "&quot;").Replace("'", "&apos;");
 		}
-		public static string fD(string value) { return EscapeXml(value); }
 
 		/// <summary>Splits on a separator string; empty text gives no parts.</summary>
 		public static string[] KY(string value, string separator) {
