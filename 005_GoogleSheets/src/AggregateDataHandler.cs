@@ -63,9 +63,9 @@ namespace GoogleSheets
             if (this.AggregateMap.A() > 0)
             {
                 KeyEnumerator e = this.AggregateMap.F();
-                while (e.HS())
+                while (e.HasMoreElements())
                 {
-                    string key = (string)e.HQ();
+                    string key = (string)e.NextElement();
                     string value = (string)this.AggregateMap.O(key);
                     this.ElementMap.p(key, value);
                 }

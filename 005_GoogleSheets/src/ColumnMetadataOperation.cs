@@ -124,8 +124,8 @@ namespace GoogleSheets {
 						P.AddOutput("ColumnSize",""+column.GetOrdinal());
 					}
 					KeyEnumerator extraKeys=column.GetExtras().F();
-					while(extraKeys.HS()) {
-						string key=(string)extraKeys.HQ();
+					while(extraKeys.HasMoreElements()) {
+						string key=(string)extraKeys.NextElement();
 						P.AddOutput(key,(string)column.GetExtras().O(key));
 					}
 					// Ends one output row per column.

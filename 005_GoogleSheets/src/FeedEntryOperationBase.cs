@@ -44,9 +44,9 @@ namespace GoogleSheets
 			{
 				ObjectMap attributes = this.DataRequest.ReadAttributes("/entry");
 				KeyEnumerator enumerator = attributes.F();
-				while (enumerator.HS())
+				while (enumerator.HasMoreElements())
 				{
-					string key = (string)enumerator.HQ();
+					string key = (string)enumerator.NextElement();
 					context.AddOutput(key, (string)attributes.O(key));
 				}
 				for (int i = 0; i < paths.R(); i++)
@@ -70,9 +70,9 @@ namespace GoogleSheets
 						entryCount++;
 						ObjectMap entryAttributes = this.DataRequest.ReadAttributes("/feed/entry[" + entryCount + "]");
 						KeyEnumerator attributeEnumerator = entryAttributes.F();
-						while (attributeEnumerator.HS())
+						while (attributeEnumerator.HasMoreElements())
 						{
-							string key = (string)attributeEnumerator.HQ();
+							string key = (string)attributeEnumerator.NextElement();
 							context.AddOutput(key, (string)entryAttributes.O(key));
 						}
 						ObjectList childPaths = this.DataRequest.SelectPaths(path, "");
@@ -83,9 +83,9 @@ namespace GoogleSheets
 						// Only feed values read before this entry are copied, so feed elements
 						// that come after the entries are not attached to them.
 						KeyEnumerator feedEnumerator = feedValues.F();
-						while (feedEnumerator.HS())
+						while (feedEnumerator.HasMoreElements())
 						{
-							string key = (string)feedEnumerator.HQ();
+							string key = (string)feedEnumerator.NextElement();
 							if (!(feedValues.O(key) is ObjectList))
 							{
 								context.AddOutput("feed_" + key, (string)feedValues.O(key));
@@ -202,9 +202,9 @@ namespace GoogleSheets
 		{
 			ObjectMap attributes = this.DataRequest.ReadAttributes(path);
 			KeyEnumerator enumerator = attributes.F();
-			while (enumerator.HS())
+			while (enumerator.HasMoreElements())
 			{
-				string attributeName = (string)enumerator.HQ();
+				string attributeName = (string)enumerator.NextElement();
 				string attributeValue = (string)attributes.O(attributeName);
 				if (feedValues == null)
 				{

@@ -127,8 +127,8 @@ TextBuilder builder = new TextBuilder();
 builder.bH("<?xml version='1.0' encoding='UTF-8'?>");
 builder.bH("<entry  xmlns='"+AtomNamespace+"' xmlns:gsx='"+ExtendedNamespace+"'>");
 KeyEnumerator keys = values.F();
-while ( keys.HS() ){
-	string key = (string)keys.HQ();
+while ( keys.HasMoreElements() ){
+	string key = (string)keys.NextElement();
 	// ErrorContext.EscapeXml is applied to both the element name and the value before they go into the
 	// XML.
 	builder.bH("<gsx:"+ ErrorContext.EscapeXml(key)+">"+ErrorContext.EscapeXml(values.O(key).ToString())+"</gsx:"+ErrorContext.EscapeXml(key)+">");

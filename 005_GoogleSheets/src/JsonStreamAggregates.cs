@@ -40,9 +40,9 @@ namespace GoogleSheets
                 // pendingFields holds every mapped key not yet seen; once all have been emitted,
                 // tracking is switched off.
                 pendingFields = new ObjectMap(akn.A());
-                for (k = akn.F(); k.HS(); )
+                for (k = akn.F(); k.HasMoreElements(); )
                 {
-                    pendingFields.p(k.HQ(), "");
+                    pendingFields.p(k.NextElement(), "");
                 }
                 trackFields = true;
             } else {

@@ -58,9 +58,9 @@ namespace GoogleSheets
             {
                 // Each flag is set once and never cleared, so one matching key in the map is
                 // enough to switch the mode on.
-                for (k = akn.F(); k.HS(); )
+                for (k = akn.F(); k.HasMoreElements(); )
                 {
-                    l = (string)k.HQ();
+                    l = (string)k.NextElement();
                     // A key ending in "]" means some mapped path names a single array item, which
                     // Emit then looks up by index.
                     v = (EndsWithArray || !l.EndsWith("]"));

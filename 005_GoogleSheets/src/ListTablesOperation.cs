@@ -346,10 +346,10 @@ namespace GoogleSheets {
 			if (definedTables.B() > 0)
 			{
 				KeyEnumerator keys = definedTables.n();
-                while (keys.HS())
+                while (keys.HasMoreElements())
                 {
                     bool found = false;
-                    string tableName = (string)keys.HQ();
+                    string tableName = (string)keys.NextElement();
                     TableDefinition definition = definedTables.m(tableName);
                     foreach (SheetInfo sheet in sheets)
                     {

@@ -80,8 +80,8 @@ namespace GoogleSheets {
 			}
 			if(((OperationContext)this).d!=null) {
 				KeyEnumerator keys=((OperationContext)this).d.GetConditions().n();
-				while(keys.HS()) {
-					FilterEntry filter=((OperationContext)this).d.GetConditions().m((string)keys.HQ());
+				while(keys.HasMoreElements()) {
+					FilterEntry filter=((OperationContext)this).d.GetConditions().m((string)keys.NextElement());
 					// Filters on mirror columns are copied into request settings under the
 					// lowercase column name.
 					if(filter.GetColumnInfo()!=null&&ErrorContext.ToBool(filter.GetColumnInfo().GetExtraInfo("other:mirror"),false)) {

@@ -798,9 +798,9 @@ internal class RssDataQuery
         {
             ObjectMap record = (ObjectMap)matches.s(index);
             KeyEnumerator keys = record.F();
-            while (keys.HS())
+            while (keys.HasMoreElements())
             {
-                String key = (String)keys.HQ();
+                String key = (String)keys.NextElement();
                 if (!ErrorContext.fY(attribute))
                 {
                     if (key.Equals(attribute) || key.Equals(TrimLeadingMarker(attribute)))
@@ -844,9 +844,9 @@ internal class RssDataQuery
         patterns[0] = "map:*";
         ObjectMap mappings = LoadNamespaceValues(context, patterns);
         KeyEnumerator keys = mappings.F();
-        while (keys.HS())
+        while (keys.HasMoreElements())
         {
-            String key = (String)keys.HQ();
+            String key = (String)keys.NextElement();
             // Skipping four characters removes the "map:" prefix from the key.
             if (name != null && key != null && name.ToLower().Equals(StringHelper.SubstringFrom(key, 4).ToLower()))
             {

@@ -40,8 +40,8 @@ namespace GoogleSheets {
 					P.AddOutput("TableName",schema.TableName());
 					P.AddOutput("Description",schema.Description());
 					KeyEnumerator keys=schema.Properties().F();
-					while(keys.HS()) {
-						string key=(string)keys.HQ();
+					while(keys.HasMoreElements()) {
+						string key=(string)keys.NextElement();
 						P.AddOutput(key,(string)schema.Properties().O(key));
 					}
 					P.PushOutput();

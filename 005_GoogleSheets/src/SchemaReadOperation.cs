@@ -35,8 +35,8 @@ namespace GoogleSheets {
 					P.AddOutput("Description",schema.Description());
 					// Properties must not be null; each key becomes a column.
 					KeyEnumerator keys=schema.Properties().F();
-					while(keys.HS()) {
-						string key=(string)keys.HQ();
+					while(keys.HasMoreElements()) {
+						string key=(string)keys.NextElement();
 						P.AddOutput(key,(string)schema.Properties().O(key));
 					}
 					P.PushOutput();

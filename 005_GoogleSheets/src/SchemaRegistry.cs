@@ -113,8 +113,8 @@ namespace GoogleSheets {
             string[] names = new string[schemas.B()];
             int index = 0;
             // Each key fills the next slot; with 27 entries indexes 0 through 26 are written.
-            while (keys.HS()) {
-                names[index++] = (string)keys.HQ();
+            while (keys.HasMoreElements()) {
+                names[index++] = (string)keys.NextElement();
             }
             return names;
         }

@@ -262,9 +262,9 @@ namespace GoogleSheets
         // int.MaxValue and maxOrdinal stays at -1.
         int maxOrdinal = -1, minOrdinal = int.MaxValue;
         KeyEnumerator names = filters.n();
-        while (names.HS())
+        while (names.HasMoreElements())
         {
-          string name = (string)names.HQ();
+          string name = (string)names.NextElement();
           check = ErrorContext.EqualsIC("Id", name);
 
           if (!check)

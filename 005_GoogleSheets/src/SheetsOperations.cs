@@ -14,8 +14,8 @@ namespace GoogleSheets {
 			this.d.B();
 			Item row = new Item();
 			KeyEnumerator keys = this.d.j().n();
-			while (keys.HS()) {
-				FilterEntry entry = this.d.j().m((string)keys.HQ());
+			while (keys.HasMoreElements()) {
+				FilterEntry entry = this.d.j().m((string)keys.NextElement());
 				row.AddEntry(entry.GetKey(), entry.GetValue());
 			}
 			this.HandleRows(new Item[] { row });

@@ -2085,9 +2085,9 @@ namespace GoogleSheets
 				row.Add(null);
 			}
 			KeyEnumerator enumerator = values.F();
-			while (enumerator.HS())
+			while (enumerator.HasMoreElements())
 			{
-				int num = (int)enumerator.HQ();
+				int num = (int)enumerator.NextElement();
 				// A position past the end of the row is inserted. A position inside the row is
 				// overwritten.
 				bool flag = row.R() < num + 1;
@@ -2109,9 +2109,9 @@ namespace GoogleSheets
 			try
 			{
 				KeyEnumerator enumerator = entries.n();
-				while (enumerator.HS())
+				while (enumerator.HasMoreElements())
 				{
-					string text2 = (string)enumerator.HQ();
+					string text2 = (string)enumerator.NextElement();
 					// Only entries whose key starts with this connection's id followed by ':' are
 					// released. The lock covers only the walk over the map.
 					bool flag = text2.StartsWith(text + ":");
@@ -2181,9 +2181,9 @@ namespace GoogleSheets
 				}
 			}
 			KeyEnumerator enumerator = pending.n();
-			while (enumerator.HS())
+			while (enumerator.HasMoreElements())
 			{
-				string text2 = (string)enumerator.HQ();
+				string text2 = (string)enumerator.NextElement();
 				int num2 = pending.m(text2);
 				columnIndexes.p(text2, num2);
 			}

@@ -101,8 +101,8 @@ namespace GoogleSheets
             builder.bH("{");
             if (map != null && map.A() > 0) {
               keys = map.F();
-              while (keys.HS()) {
-                key = (string) keys.HQ();
+              while (keys.HasMoreElements()) {
+                key = (string) keys.NextElement();
                 builder.bH(ErrorContext.fk(key)).bH(":");
                 item = map.O(key);
                 if (item is string) {
@@ -140,7 +140,7 @@ namespace GoogleSheets
                 }
                 // The comma goes in only when another key follows, so no trailing comma is
                 // written.
-                if (keys.HS())
+                if (keys.HasMoreElements())
                 {
                   builder.bH(",");
                 }

@@ -106,9 +106,9 @@ namespace GoogleSheets
 				// seen, and tracking stops once none remain.
 				this.pendingKeys = new ObjectMap(this.N.A());
 				KeyEnumerator keys = this.N.F();
-				while (keys.HS())
+				while (keys.HasMoreElements())
 				{
-					this.pendingKeys.p(keys.HQ(), "");
+					this.pendingKeys.p(keys.NextElement(), "");
 				}
 				this.trackHashSets = true;
 			}
@@ -127,9 +127,9 @@ namespace GoogleSheets
 			if (this.hasIndexedPaths)
 			{
 				KeyEnumerator keys = this.indexedPaths.F();
-				while (keys.HS())
+				while (keys.HasMoreElements())
 				{
-					string path = (string)keys.HQ();
+					string path = (string)keys.NextElement();
 					string attribute = "";
 					// Only an '@' after the first character splits off an attribute suffix, so a
 					// path starting with '@' keeps it as part of the path and gets no attribute.
@@ -382,9 +382,9 @@ namespace GoogleSheets
 		private void WriteHashSets()
 		{
 			KeyEnumerator keys = this.hashSets.n();
-			while (keys.HS())
+			while (keys.HasMoreElements())
 			{
-				string key = (string)keys.HQ();
+				string key = (string)keys.NextElement();
 				GrowableList<string> values = this.hashSets.m(key);
 				TextBuilder builder = new TextBuilder();
 				foreach (string value in values)
@@ -859,9 +859,9 @@ namespace GoogleSheets
 			if (buffers.B() > 0)
 			{
 				KeyEnumerator keys = buffers.n();
-				while (keys.HS())
+				while (keys.HasMoreElements())
 				{
-					string key = (string)keys.HQ();
+					string key = (string)keys.NextElement();
 					this.WriteSimpleValue(key, buffers.m(key).ToString());
 				}
 			}

@@ -130,7 +130,7 @@ namespace GoogleSheets {
 		public KeyEnumerator F() { return new KeyEnumerator(Keys); }
 	}
 
-	/// <summary>Walks the keys of a map as they were when it began: HS tells whether one is left, HQ gives it.</summary>
+	/// <summary>Walks the keys of a map as they were when it began: HasMoreElements tells whether one is left, NextElement gives it.</summary>
 	public sealed class KeyEnumerator {
 		private readonly object[] keys;
 		private int index;
@@ -140,10 +140,8 @@ namespace GoogleSheets {
 			keys.CopyTo(this.keys, 0);
 		}
 
-		public bool HS() { return index < keys.Length; }
-		public object HQ() { return keys[index++]; }
-		public bool HasMoreElements() { return HS(); }
-		public object NextElement() { return HQ(); }
+		public bool HasMoreElements() { return index < keys.Length; }
+		public object NextElement() { return keys[index++]; }
 	}
 }
 

@@ -61,8 +61,8 @@ namespace GoogleSheets {
 			Add(query, "client_id", Required(tokens.ClientId, "OAuthClientId"));
 			Add(query, "redirect_uri", tokens.RedirectUri);
 			KeyEnumerator keys = tokens.ay().F();
-			while (keys.HS()) {
-				string key = (string)keys.HQ();
+			while (keys.HasMoreElements()) {
+				string key = (string)keys.NextElement();
 				Add(query, key, (string)tokens.ay().O(key));
 			}
 			return AuthorizationUrl + "?" + query;

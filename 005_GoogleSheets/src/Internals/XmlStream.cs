@@ -108,8 +108,8 @@ namespace GoogleSheets {
 			N = o(map, c, false);
 			aqd = N.A() > 0;
 			KeyEnumerator keys = N.F();
-			while (keys.HS()) {
-				string path = (string)keys.HQ();
+			while (keys.HasMoreElements()) {
+				string path = (string)keys.NextElement();
 				string attribute = "";
 				int at = path.IndexOf('@');
 				if (at > 0) {
