@@ -36,7 +36,7 @@ namespace GoogleSheets {
 				s.bJ(dbh);
 				s.F(N);
 				s.L(J);
-				this.t(((OperationContext)this).L,dbf,this,s);
+				this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,s);
 			}
 			WriteColumnAttributes();
 		}
@@ -105,31 +105,31 @@ namespace GoogleSheets {
 			try {
 				while(columnEnumerator.MoveNext()) {
 					ColumnDescriptor column=columnEnumerator.Current;
-					P.AddOutput("TableName",((OperationContext)this).M);
-					P.AddOutput("IsKey",""+column.HasKeyFlag());
-					P.AddOutput("IsReadOnly",""+column.HasReadOnlyFlag());
-					P.AddOutput("IsRequired",""+column.HasSearchableFlag());
-					P.AddOutput("ColumnName",column.GetName());
-					P.AddOutput("DataTypeName",column.GetDataType());
-					P.AddOutput("IsPseudoColumn",""+column.HasRequiredFlag());
-					P.AddOutput("other:internalname",column.GetLabel());
-					P.AddOutput("other:filterable",""+column.IsHiddenFlag());
-					P.AddOutput("other:filtername",column.GetDefaultValue());
-					P.AddOutput("other:aggregate",column.GetDescription());
-					P.AddOutput("Description",column.GetFormat());
-					P.AddOutput("Values",column.GetAlias());
-					P.AddOutput("References",column.GetValue());
+					Context.AddOutput("TableName",((OperationContext)this).M);
+					Context.AddOutput("IsKey",""+column.HasKeyFlag());
+					Context.AddOutput("IsReadOnly",""+column.HasReadOnlyFlag());
+					Context.AddOutput("IsRequired",""+column.HasSearchableFlag());
+					Context.AddOutput("ColumnName",column.GetName());
+					Context.AddOutput("DataTypeName",column.GetDataType());
+					Context.AddOutput("IsPseudoColumn",""+column.HasRequiredFlag());
+					Context.AddOutput("other:internalname",column.GetLabel());
+					Context.AddOutput("other:filterable",""+column.IsHiddenFlag());
+					Context.AddOutput("other:filtername",column.GetDefaultValue());
+					Context.AddOutput("other:aggregate",column.GetDescription());
+					Context.AddOutput("Description",column.GetFormat());
+					Context.AddOutput("Values",column.GetAlias());
+					Context.AddOutput("References",column.GetValue());
 					// ColumnSize is written only when one was read; -1 means unknown.
 					if(column.GetOrdinal()>-1) {
-						P.AddOutput("ColumnSize",""+column.GetOrdinal());
+						Context.AddOutput("ColumnSize",""+column.GetOrdinal());
 					}
 					KeyEnumerator extraKeys=column.GetExtras().F();
 					while(extraKeys.HasMoreElements()) {
 						string key=(string)extraKeys.NextElement();
-						P.AddOutput(key,(string)column.GetExtras().O(key));
+						Context.AddOutput(key,(string)column.GetExtras().O(key));
 					}
 					// Ends one output row per column.
-					P.PushOutput();
+					Context.PushOutput();
 				}
 			} finally {
 				if(columnEnumerator!=null) {

@@ -128,7 +128,7 @@ namespace GoogleSheets {
 			// formatted values and background colours.
 			dbh = "https://sheets.googleapis.com/v4/spreadsheets/"+((SheetsConnection)this).GetSpreadsheetId();
 			this.CollectColorColumns();
-			this.L = SheetsConnection.CreatePipeline(this.colorColumns);
+			this.ResponseStep = SheetsConnection.CreatePipeline(this.colorColumns);
             if (this.colorColumns.B() == 0)
             {
             	this.dbh += "/values/";
@@ -140,12 +140,12 @@ namespace GoogleSheets {
             	this.dbh += "?includeGridData=true&ranges=";
 	    	    this.N = "/json/sheets/data/rowData";
             }
-            string queryString = SheetsConnection.BuildReadQueryString(this.dbf);
+            string queryString = SheetsConnection.BuildReadQueryString(this.InputItem);
             string fields = ErrorContext.UrlEncode("sheets(data.rowData.values(formattedValue,effectiveFormat.backgroundColor))");
             // The sheet name is single-quoted before the A1 range, giving for example 'My
             // Sheet'!A1:C10.
             this.dbh += "'" + ErrorContext.UrlEncode(this.GetSheetName()) + "'" + "!" + this.Range.ToA1Notation() + (this.colorColumns.B() > 0 ? "&prettyPrint=false&fields=" + fields : "?" + queryString);
-            dbf.AddEntry("range", Range.ToA1Notation());
+            InputItem.AddEntry("range", Range.ToA1Notation());
         }
 
 		private void CollectColorColumns() {
@@ -203,9 +203,9 @@ namespace GoogleSheets {
 		public override void Send() {
             // An empty APIKey goes through this branch: with a spreadsheet or folder set, the
             // listing itself is the test; otherwise one spreadsheet file is listed through Drive.
-            if (ErrorContext.fY(dbf.GetEntry("APIKey")))
+            if (ErrorContext.fY(InputItem.GetEntry("APIKey")))
             {
-                if (!ErrorContext.fY(dbf.GetEntry("spreadsheet")) || !ErrorContext.fY(u.GetConnectionProperty("folder")))
+                if (!ErrorContext.fY(InputItem.GetEntry("spreadsheet")) || !ErrorContext.fY(u.GetConnectionProperty("folder")))
                 {
                     try
                     {
@@ -218,11 +218,11 @@ namespace GoogleSheets {
                 }
                 else
                 {
-                    dbf.AddEntry("limit", "1");
-                    dbf.AddEntry("query", "mimeType='application/vnd.google-apps.spreadsheet'");
+                    InputItem.AddEntry("limit", "1");
+                    InputItem.AddEntry("query", "mimeType='application/vnd.google-apps.spreadsheet'");
                 }
-                dbf.AddEntry("authtoken", dbf.GetEntry("token"));
-                P.RunForRows(new ListResourcesOperation(), this.dbf);
+                InputItem.AddEntry("authtoken", InputItem.GetEntry("token"));
+                Context.RunForRows(new ListResourcesOperation(), this.InputItem);
             }
             else
 				base.Send();
@@ -236,13 +236,13 @@ namespace GoogleSheets {
             {
                 // Only the first spreadsheet value is used; a missing value fails with the APIKey
                 // message.
-                spreadsheetId = ErrorContext.KY(dbf.GetEntry("spreadsheet"), ",")[0];
+                spreadsheetId = ErrorContext.KY(InputItem.GetEntry("spreadsheet"), ",")[0];
             }
             catch (Exception)
             {
                 throw new ApiException("500", "You must specify at least one Spreadsheet Id while using the APIKey authentication.");
             }
-            dbh = ErrorContext.KM(dbh, spreadsheetId, dbf.GetEntry("APIKey"));
+            dbh = ErrorContext.KM(dbh, spreadsheetId, InputItem.GetEntry("APIKey"));
         }
 	}
 	internal class UpdateOperation : PatchOperation, IApiMethod, IDescribed {
@@ -257,12 +257,12 @@ namespace GoogleSheets {
 		/// gives the row.
 		/// </summary>
 		public override void HandleRows(Item[] rows) {
-			string orientation = dbf.GetEntry("Orientation");
+			string orientation = InputItem.GetEntry("Orientation");
 			BatchBuilder batch = new BatchBuilder();
 			batch.h("/json/includeValuesInResponse", "true", CategoryCatalog<CategoryKind>.y);
-			batch.h("/json/valueInputOption", dbf.GetEntry("ValueInputOption"), (CategoryCatalog<CategoryKind>.G));
-			batch.h("/json/responseValueRenderOption", dbf.GetEntry("ValueRenderOption"), CategoryCatalog<CategoryKind>.G);
-			batch.h("/json/responseDateTimeRenderOption", dbf.GetEntry("DateTimeRenderOption"), CategoryCatalog<CategoryKind>.G);
+			batch.h("/json/valueInputOption", InputItem.GetEntry("ValueInputOption"), (CategoryCatalog<CategoryKind>.G));
+			batch.h("/json/responseValueRenderOption", InputItem.GetEntry("ValueRenderOption"), CategoryCatalog<CategoryKind>.G);
+			batch.h("/json/responseDateTimeRenderOption", InputItem.GetEntry("DateTimeRenderOption"), CategoryCatalog<CategoryKind>.G);
 			dbh = "https://sheets.googleapis.com/v4/spreadsheets/" + GetSpreadsheetId() + "/values:batchUpdate";
 			int index = 0;
 			foreach (Item row in rows) {
@@ -275,12 +275,12 @@ namespace GoogleSheets {
 						string cell = (ErrorContext.EqualsIC(orientation, "ROWS") ? (A1Range.ToColumnLetters(this.GetColumnOrdinal(column) - 1) + row.GetEntry("id")) :
 							(A1Range.ToColumnLetters(ErrorContext.ToInt(row.GetEntry("id"), 0) - 1) + this.GetColumnOrdinal(column)));
 						string reference = "'" + this.GetSheetName() + "'!" + cell;
-						if (ErrorContext.EqualsIC(dbf.GetEntry("orientation"), "COLUMNS")) {
+						if (ErrorContext.EqualsIC(InputItem.GetEntry("orientation"), "COLUMNS")) {
 							reference = "'" + this.GetSheetName() + "'!" + A1Range.ToColumnLetters(ErrorContext.PM(row.GetEntry("id")) - 1) + this.GetColumnOrdinal(column);
 						}
 						this.ExpandRangeIfNeeded(row, column);
 						string value = row.GetEntry(column);
-						string formatted = value == null ? null : ConnectionHelpers.FormatDate(dbf, value);
+						string formatted = value == null ? null : ConnectionHelpers.FormatDate(InputItem, value);
 						// Null values are skipped and do not take a data index, so the indices
 						// stay contiguous.
 						if (value != null) {
@@ -292,10 +292,10 @@ namespace GoogleSheets {
 					}
 				}
 			}
-			dbf.AddEntry("postdata", batch.ToString());
+			InputItem.AddEntry("postdata", batch.ToString());
 			J = "POST";
 			N = "/json/";
-			dbf.AddEntry("header", "false");
+			InputItem.AddEntry("header", "false");
 		}
 
 		public override void PatchRow(Item row) {

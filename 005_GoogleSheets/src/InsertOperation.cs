@@ -40,23 +40,23 @@ namespace GoogleSheets {
 				BuildRows();
 			}
 			// The request is sent only when a request processor is present.
-			if(((OperationContext)this).L!=null) {
+			if(((OperationContext)this).ResponseStep!=null) {
 				s.bJ(dbh);
 				s.F(N);
 				s.L(J);
-				this.t(((OperationContext)this).L,dbf,this,s);
+				this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,s);
 			}
 			// Results of an insert-from-select describe the source rows; otherwise returned
 			// records or a single affected row are reported.
 			if(rowSource!=null) {
-				SqlApiHelpers.WriteResultInfo(columns,rowSource,pendingRows,P,tableName);
+				SqlApiHelpers.WriteResultInfo(columns,rowSource,pendingRows,Context,tableName);
 			} else {
 				if(U.GetCount()>0) {
-					RecordSetExecutor.WriteAffectedRows(P,U.GetCount());
-					RecordSetExecutor.WriteRecords(P,U);
+					RecordSetExecutor.WriteAffectedRows(Context,U.GetCount());
+					RecordSetExecutor.WriteRecords(Context,U);
 				} else {
 					if(singleRowResult) {
-						RecordSetExecutor.WriteAffectedRows(P,1);
+						RecordSetExecutor.WriteAffectedRows(Context,1);
 					}
 				}
 			}
@@ -90,7 +90,7 @@ namespace GoogleSheets {
 		}
 
 		public virtual void FlushRows(Item row) {
-			P.PushOutput();
+			Context.PushOutput();
 			return;
 		}
 

@@ -11,11 +11,11 @@ namespace GoogleSheets {
 		private int iteratorPageSize;
 		public override void Send() {
 			// Default page size here is 1000, unlike 500 in the paged base.
-			iteratorPageSize=ErrorContext.ToInt(dbf.GetEntry("PageSize"),1000);
-			StateStore store=(StateStore)P.GetObject("StateStore");
+			iteratorPageSize=ErrorContext.ToInt(InputItem.GetEntry("PageSize"),1000);
+			StateStore store=(StateStore)Context.GetObject("StateStore");
 			iterator=(IteratorState)store.Get("ITERATOR");
 			// Returns early when an iterator exists and a rows@next value is also set.
-			if(!(iterator==null||!ErrorContext.fY(P.GetInput("rows@next")))) {
+			if(!(iterator==null||!ErrorContext.fY(Context.GetInput("rows@next")))) {
 				return;
 			}
 			if(iterator!=null) {
@@ -23,12 +23,12 @@ namespace GoogleSheets {
 			} else {
 				GetSpreadsheetId();
 				if(processor==null) {
-					processor=((OperationContext)this).L;
+					processor=((OperationContext)this).ResponseStep;
 				}
 				iterator=new IteratorState();
-				P.SetObject("OpSettings",((OperationContext)this).s);
-				iterator.Rows=P.RunAsIterator(processor,dbf);
-				int timeout=ErrorContext.ToInt(P.GetInput("Timeout"),300);
+				Context.SetObject("OpSettings",((OperationContext)this).s);
+				iterator.Rows=Context.RunAsIterator(processor,InputItem);
+				int timeout=ErrorContext.ToInt(Context.GetInput("Timeout"),300);
 				// Timeout is never below 300, e.g. 120 becomes 300 and 600 stays 600.
 				iterator.Rows.SetTimeout(timeout>300?timeout:300);
 				// Buffer is five pages, e.g. 5000 rows for a page size of 1000.
@@ -41,7 +41,7 @@ namespace GoogleSheets {
 
 		public virtual void IterateRows() {
 			for(int index=0;iterator.Rows.MoveNext()&&index<iteratorPageSize;index+=1) {
-				iterator.Rows.PushRow(this.P);
+				iterator.Rows.PushRow(this.Context);
 			}
 		}
 	}

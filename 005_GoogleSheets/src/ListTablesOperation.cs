@@ -43,11 +43,11 @@ namespace GoogleSheets {
 			// UseSimpleNames defaults to false when the property is unset or unparsable.
 			bool useSimpleNames = ErrorContext.ToBool(u.GetConnectionProperty("UseSimpleNames"), false);
 			KeyIndexMap<string, TableDefinition> definedTables = ParseDefinedTables();
-			dbf.Remove("NextPageToken");
-			dbf.AddEntry("requesttype", "GET");
+			InputItem.Remove("NextPageToken");
+			InputItem.AddEntry("requesttype", "GET");
 			// With ShowTrashedFiles on, the query starts with the mimeType clause alone; otherwise
 			// the trashed filter is prefixed to it.
-			string query = ErrorContext.ToBool(dbf.GetEntry("ShowTrashedFiles"), false) ? "" : "trashed=false and ";
+			string query = ErrorContext.ToBool(InputItem.GetEntry("ShowTrashedFiles"), false) ? "" : "trashed=false and ";
 			// When folder names are given, the first listing looks for folders, not spreadsheets;
 			// ListSpreadsheets later swaps the mimeType back once folder ids are resolved.
 			if (folderNames.GetCount() > 0)
@@ -58,10 +58,10 @@ namespace GoogleSheets {
 			{
 				query += "mimeType='application/vnd.google-apps.spreadsheet'";
 			}
-			dbf.AddEntry("query", query);
+			InputItem.AddEntry("query", query);
 			// With an APIKey, only explicit ids work, because the listing and name lookups go
 			// through Drive searches that this mode cannot use.
-			if (!ErrorContext.fY(dbf.GetEntry("APIKey")))
+			if (!ErrorContext.fY(InputItem.GetEntry("APIKey")))
 			{
 				if (ErrorContext.fY(spreadsheetSetting))
 				{
@@ -87,23 +87,23 @@ namespace GoogleSheets {
 					}
 					else spreadsheetId = ErrorContext.PJ(source);
 					// The key is appended to the URL only when an APIKey is set; otherwise the
-					// request relies on the OAuth token carried by dbf.
-					string url = (ErrorContext.fY(dbf.GetEntry("APIKey"))) ? "https://sheets.googleapis.com/v4/spreadsheets/" + spreadsheetId + "?includeGridData=false" :
-						"https://sheets.googleapis.com/v4/spreadsheets/" + spreadsheetId + "?includeGridData=false&key=" + dbf.GetEntry("APIKey");
+					// request relies on the OAuth token carried by InputItem.
+					string url = (ErrorContext.fY(InputItem.GetEntry("APIKey"))) ? "https://sheets.googleapis.com/v4/spreadsheets/" + spreadsheetId + "?includeGridData=false" :
+						"https://sheets.googleapis.com/v4/spreadsheets/" + spreadsheetId + "?includeGridData=false&key=" + InputItem.GetEntry("APIKey");
 					// Each sheet's properties become one row, and the spreadsheet-level locale, id
 					// and title are copied onto every row under the double-underscore names read
 					// below.
-					dbf.AddEntry("repeatElementXpath", "/json/sheets/properties");
-					dbf.AddEntry("elementpath#", "json/properties/locale");
-					dbf.AddEntry("elementname#", "__culture");
-					dbf.AddEntry("elementpath#", "json/spreadsheetId");
-					dbf.AddEntry("elementname#", "__spreadsheetid");
-					dbf.AddEntry("elementpath#", "json/properties/title");
-					dbf.AddEntry("elementname#", "__title");
-					dbf.AddEntry("url", url);
+					InputItem.AddEntry("repeatElementXpath", "/json/sheets/properties");
+					InputItem.AddEntry("elementpath#", "json/properties/locale");
+					InputItem.AddEntry("elementname#", "__culture");
+					InputItem.AddEntry("elementpath#", "json/spreadsheetId");
+					InputItem.AddEntry("elementname#", "__spreadsheetid");
+					InputItem.AddEntry("elementpath#", "json/properties/title");
+					InputItem.AddEntry("elementname#", "__title");
+					InputItem.AddEntry("url", url);
 					try
 					{
-						sheetRows = P.RunForRows(new ResultStep(), dbf);
+						sheetRows = Context.RunForRows(new ResultStep(), InputItem);
 					}
 					catch (Exception exception)
 					{
@@ -114,7 +114,7 @@ namespace GoogleSheets {
 						{
 							retryWaitTime = ErrorContext.ToInt(u.GetConnectionProperty("RetryWaitTime"), 2000);
 							remainingRetries = ErrorContext.ToInt(u.GetConnectionProperty("MaximumRequestRetries"), 4);
-							sheetRows = RequestWithRetry(dbf, P);
+							sheetRows = RequestWithRetry(InputItem, Context);
 						}
 						else
 						{
@@ -203,8 +203,8 @@ namespace GoogleSheets {
                 }
                 if (folderIds.GetCount() > 0)
                 {
-                    dbf.AddEntry("query", "mimeType='application/vnd.google-apps.spreadsheet'");
-                    string query = dbf.GetEntry("query");
+                    InputItem.AddEntry("query", "mimeType='application/vnd.google-apps.spreadsheet'");
+                    string query = InputItem.GetEntry("query");
                     query += " AND (";
                     for (int i = 0; i < folderIds.GetCount(); i++)
                     {
@@ -217,7 +217,7 @@ namespace GoogleSheets {
                             query += "('" + folderIds.ItemAt(i) + "' in parents))";
                         }
                     }
-                    dbf.AddEntry("query", query);
+                    InputItem.AddEntry("query", query);
                 }
                 else
                 {
@@ -229,13 +229,13 @@ namespace GoogleSheets {
 
 			try
 			{
-				P.RunWithListener(new ListResourcesOperation(), dbf, this);
+				Context.RunWithListener(new ListResourcesOperation(), InputItem, this);
 				// ProcessRow sets nextPageToken from each row, so paging stops once a page comes
 				// back without a token.
 				while (nextPageToken != null)
 				{
-					dbf.AddEntry("NextPageToken", nextPageToken);
-					P.RunWithListener(new ListResourcesOperation(), dbf, this);
+					InputItem.AddEntry("NextPageToken", nextPageToken);
+					Context.RunWithListener(new ListResourcesOperation(), InputItem, this);
 				}
 			}
 			catch (ApiException ex)
@@ -248,12 +248,12 @@ namespace GoogleSheets {
 
 		private ExpressionList<string> ResolveFolderIds(ExpressionList<string> names)
 		{
-			// Name lookups build on the query already in dbf and remove it afterwards, so later
+			// Name lookups build on the query already in InputItem and remove it afterwards, so later
 			// requests do not inherit the name filter.
-			dbf.AddEntry("query", BuildNameQuery(names, dbf));
-			dbf.AddEntry("skipChildren", "true");
-			Item[] folders = P.RunForRows(new ListResourcesOperation(), dbf, null);
-            dbf.Remove("query");
+			InputItem.AddEntry("query", BuildNameQuery(names, InputItem));
+			InputItem.AddEntry("skipChildren", "true");
+			Item[] folders = Context.RunForRows(new ListResourcesOperation(), InputItem, null);
+            InputItem.Remove("query");
 			ExpressionList<string> ids = new ExpressionList<string>();
 			if (folders.Length > 0)
 			{
@@ -270,9 +270,9 @@ namespace GoogleSheets {
 
 		private ExpressionList<string> ResolveSpreadsheetIds(ExpressionList<string> names)
 		{
-			dbf.AddEntry("query", BuildNameQuery(names, dbf));
-			Item[] files = P.RunForRows(new ListResourcesOperation(), dbf, null);
-            dbf.Remove("query");
+			InputItem.AddEntry("query", BuildNameQuery(names, InputItem));
+			Item[] files = Context.RunForRows(new ListResourcesOperation(), InputItem, null);
+            InputItem.Remove("query");
 			ExpressionList<string> ids = new ExpressionList<string>();
 			if (files.Length > 0)
 			{
@@ -390,16 +390,16 @@ namespace GoogleSheets {
 
 		protected internal void EmitTable(bool useSimpleNames, SheetInfo sheet)
 		{
-			P.AddOutput("TableName", GetUniqueTableName(sheet.TableName, tableNameCounts, useSimpleNames));
-			P.AddOutput("other:SheetName", sheet.SheetTitle);
-			P.AddOutput("other:RowCount", sheet.RowCount);
-			P.AddOutput("other:ColumnCount", sheet.ColumnCount);
-			P.AddOutput("other:SpreadsheetId", sheet.SpreadsheetId);
-			P.AddOutput("other:SheetId", sheet.SheetId);
-			P.AddOutput("other:Culture", sheet.Culture);
-			P.AddOutput("other:Range", sheet.Range);
-			P.AddOutput("other:IsUserDefine", ErrorContext.fx(sheet.IsUserDefined));
-			P.PushOutput();
+			Context.AddOutput("TableName", GetUniqueTableName(sheet.TableName, tableNameCounts, useSimpleNames));
+			Context.AddOutput("other:SheetName", sheet.SheetTitle);
+			Context.AddOutput("other:RowCount", sheet.RowCount);
+			Context.AddOutput("other:ColumnCount", sheet.ColumnCount);
+			Context.AddOutput("other:SpreadsheetId", sheet.SpreadsheetId);
+			Context.AddOutput("other:SheetId", sheet.SheetId);
+			Context.AddOutput("other:Culture", sheet.Culture);
+			Context.AddOutput("other:Range", sheet.Range);
+			Context.AddOutput("other:IsUserDefine", ErrorContext.fx(sheet.IsUserDefined));
+			Context.PushOutput();
 		}
 
 		public sealed class TableDefinition

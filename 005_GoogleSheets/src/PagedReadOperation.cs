@@ -25,17 +25,17 @@ namespace GoogleSheets {
 			Configure(context);
 			N="/";
 			J="get";
-			nextPageToken=dbf.GetEntry("rows@next");
+			nextPageToken=InputItem.GetEntry("rows@next");
 			pageProvider=(PageProvider)context.GetObject("PageProvider");
 			// Page size defaults to 500 when unset or unparsable.
-			defaultPageSize=pageSize=ErrorContext.ToInt(dbf.GetEntry("PageSize"),500);
+			defaultPageSize=pageSize=ErrorContext.ToInt(InputItem.GetEntry("PageSize"),500);
 			// Client paging needs both the connection setting and subclass support.
-			clientSidePaging=ErrorContext.ToBool(dbf.GetEntry("UseClientSidePaging"),false)&&SupportsClientPaging();
+			clientSidePaging=ErrorContext.ToBool(InputItem.GetEntry("UseClientSidePaging"),false)&&SupportsClientPaging();
 		}
 		public virtual void Send() {
 			GetSpreadsheetId();
 			if(sendRequest) {
-				this.t(((OperationContext)this).L,dbf,this,base.s);
+				this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,base.s);
 			}
 		}
 		protected internal virtual void GetSpreadsheetId() {
@@ -85,12 +85,12 @@ namespace GoogleSheets {
 					// Filters on mirror columns are copied into request settings under the
 					// lowercase column name.
 					if(filter.GetColumnInfo()!=null&&ErrorContext.ToBool(filter.GetColumnInfo().GetExtraInfo("other:mirror"),false)) {
-						dbf.AddEntry(filter.GetColumnInfo().GetColumnName().ToLower(),filter.GetValue());
+						InputItem.AddEntry(filter.GetColumnInfo().GetColumnName().ToLower(),filter.GetValue());
 					}
 				}
 			}
-			dbf.AddEntry("usetransformsink","true");
-			dbf.AddEntry("transform:tableName",((OperationContext)this).M);
+			InputItem.AddEntry("usetransformsink","true");
+			InputItem.AddEntry("transform:tableName",((OperationContext)this).M);
 			base.s.bJ(dbh);
 			base.s.F(N);
 			base.s.L(J);
@@ -117,7 +117,7 @@ namespace GoogleSheets {
 		}
 
 		public virtual void OnRowEnd(Item row) {
-			P.PushOutput();
+			Context.PushOutput();
 			return;
 		}
 

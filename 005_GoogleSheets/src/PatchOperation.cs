@@ -40,16 +40,16 @@ namespace GoogleSheets {
 				s.bJ(dbh);
 				s.F(N);
 				s.L(J);
-				this.t(((OperationContext)this).L,dbf,this,s);
+				this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,s);
 				if(tableSource!=null) {
-					SqlApiHelpers.WriteResultInfo(columns,tableSource,updateRows,P,tableName);
+					SqlApiHelpers.WriteResultInfo(columns,tableSource,updateRows,Context,tableName);
 				} else {
 					if(U.GetCount()>0) {
-						RecordSetExecutor.WriteAffectedRows(P,U.GetCount());
-						RecordSetExecutor.WriteRecords(P,U);
+						RecordSetExecutor.WriteAffectedRows(Context,U.GetCount());
+						RecordSetExecutor.WriteRecords(Context,U);
 					} else {
 						if(singleRowResult) {
-							RecordSetExecutor.WriteAffectedRows(P,1);
+							RecordSetExecutor.WriteAffectedRows(Context,1);
 						}
 					}
 				}
@@ -76,7 +76,7 @@ namespace GoogleSheets {
 		}
 
 		public virtual void FlushRows(Item row) {
-			P.PushOutput();
+			Context.PushOutput();
 			return;
 		}
 

@@ -17,14 +17,14 @@ namespace GoogleSheets {
 			J="get";
 			// A continuation link from a previous call, if any, is taken from the request
 			// settings.
-			nextRowsLink=dbf.GetEntry("rows@next");
+			nextRowsLink=InputItem.GetEntry("rows@next");
 		}
 		public virtual void Send() {
 			BuildRequest();
 			s.bJ(dbh);
 			s.F(N);
 			s.L(J);
-			this.t(((OperationContext)this).L,dbf,this,s);
+			this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,s);
 		}
 		public string GetTag() {
 			string tag=null;
@@ -51,7 +51,7 @@ namespace GoogleSheets {
 		/// rows.
 		/// </summary>
 		public virtual void AdvanceRow(Item row) {
-			P.PushOutput();
+			Context.PushOutput();
 			return;
 		}
 	}

@@ -23,23 +23,23 @@ namespace GoogleSheets {
 			base.s.bJ(dbh);
 			base.s.F(N);
 			base.s.L(J);
-			this.t(((OperationContext)this).L,dbf,this,base.s);
+			this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,base.s);
 		}
 		public virtual void WriteSchemaRows() {
 			ItemEnumerator<TableDescriptor> schemaEnumerator=schemas.CreateEnumerator();
 			try {
 				while(schemaEnumerator.MoveNext()) {
 					TableDescriptor schema=schemaEnumerator.Current;
-					P.AddOutput("SchemaName",schema.SchemaName());
-					P.AddOutput("TableName",schema.TableName());
-					P.AddOutput("Description",schema.Description());
+					Context.AddOutput("SchemaName",schema.SchemaName());
+					Context.AddOutput("TableName",schema.TableName());
+					Context.AddOutput("Description",schema.Description());
 					// Properties must not be null; each key becomes a column.
 					KeyEnumerator keys=schema.Properties().F();
 					while(keys.HasMoreElements()) {
 						string key=(string)keys.NextElement();
-						P.AddOutput(key,(string)schema.Properties().O(key));
+						Context.AddOutput(key,(string)schema.Properties().O(key));
 					}
-					P.PushOutput();
+					Context.PushOutput();
 				}
 			} finally {
 				if(schemaEnumerator!=null) {

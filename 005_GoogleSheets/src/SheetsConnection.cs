@@ -68,20 +68,20 @@ namespace GoogleSheets
 
       ApiKey = base.u.GetConnectionProperty("APIKey");
       PercentToString = base.u.xx("PercentToString", false);
-      dbf.AddEntry("usetransformsink", "true");
+      InputItem.AddEntry("usetransformsink", "true");
       this.LoadSettings();
       // Registers the JSON error paths with EQUALS matching, so a retry happens only when the code
       // equals one of the listed values exactly.
-      ErrorContext.R(dbf, ErrorMessagePaths, ErrorCodePaths, ErrorStatusPaths, RetryStatusCodes, "EQUALS", null, null, "json");
+      ErrorContext.R(InputItem, ErrorMessagePaths, ErrorCodePaths, ErrorStatusPaths, RetryStatusCodes, "EQUALS", null, null, "json");
     }
 
     //Serialization
     public override void InitializeHandlers()
     {
-      base.L = new ResultStep(); //Response Object Serializer
+      base.ResponseStep = new ResultStep(); //Response Object Serializer
       base.d = new IdColumnFilter();
       dbi = new SheetsConnectorSetup();
-      AddStandardHandlers(null, (ResultStep)(base.L));
+      AddStandardHandlers(null, (ResultStep)(base.ResponseStep));
     }
 
     public override void Release()
@@ -155,8 +155,8 @@ namespace GoogleSheets
       // Stored procedures and table names that are empty or equal to "sheets" stop after the
       // settings and column setup, so Range and Table stay unset in those cases.
       bool isProcedure = false;
-      ShowEmptyRows = ErrorContext.ToBool(dbf.GetEntry("showEmptyRows"), false);
-      HasHeader = ErrorContext.ToBool(dbf.GetEntry("header"), true);
+      ShowEmptyRows = ErrorContext.ToBool(InputItem.GetEntry("showEmptyRows"), false);
+      HasHeader = ErrorContext.ToBool(InputItem.GetEntry("header"), true);
       PageSize = ErrorContext.ToInt(base.u.GetConnectionProperty("PageSize"), 1000);
 
       //The following should only happen here if we do not have a stored procedure.
@@ -167,8 +167,8 @@ namespace GoogleSheets
 
       if (!skipStatement)
       {
-        dbg = SqlApiHelpers.GetColumnSet(P, l.GetStatement().GetTableName());
-        dbf.AddEntry("transform:colcount", dbg.A() + "");
+        dbg = SqlApiHelpers.GetColumnSet(Context, l.GetStatement().GetTableName());
+        InputItem.AddEntry("transform:colcount", dbg.A() + "");
         this.ValidateColumns();
       }
 
@@ -179,7 +179,7 @@ namespace GoogleSheets
         return;
       }
       ResolveRange(base.M);
-      Table = SqlApiHelpers.GetTableInfo(P, TableName, true);
+      Table = SqlApiHelpers.GetTableInfo(Context, TableName, true);
       ApplyTableRange(Table);
 
       // The header index is read from the Id column's extra info; when that value is missing or
@@ -316,7 +316,7 @@ namespace GoogleSheets
         {
           // When the sheet has a header, an unknown column is an error. Without a header, the
           // column name is treated as a column letter and a column is created on the fly.
-          known = ErrorContext.ToBool(dbf.GetEntry("Header"), true);
+          known = ErrorContext.ToBool(InputItem.GetEntry("Header"), true);
 
           if (known)
           {
@@ -379,7 +379,7 @@ namespace GoogleSheets
       else //We want to scan.
       {
         int offset = 0, rowCount = 0;
-        bool hasHeader = ErrorContext.ToBool(dbf.GetEntry("Header"), true);
+        bool hasHeader = ErrorContext.ToBool(InputItem.GetEntry("Header"), true);
 
         check = (l != null) && (l.GetStatementType() == EvdeFen.Sql.StatementType.SELECT);
 
@@ -402,7 +402,7 @@ namespace GoogleSheets
         {
           // Writes that are not SELECTs scan the RowScanDepth setting, which defaults to 100 rows,
           // plus one more row for the header when there is one.
-          rowCount = ErrorContext.ToInt(dbf.GetEntry("RowScanDepth"), 100);
+          rowCount = ErrorContext.ToInt(InputItem.GetEntry("RowScanDepth"), 100);
         }
 
         check = hasHeader;
@@ -427,7 +427,7 @@ namespace GoogleSheets
         {
         }
 
-        Range = new A1Range((SheetsFormatter.BuildRangeA1(dbf.GetEntry("Orientation"), offset, rowCount)));
+        Range = new A1Range((SheetsFormatter.BuildRangeA1(InputItem.GetEntry("Orientation"), offset, rowCount)));
       }
     }
 
@@ -512,7 +512,7 @@ namespace GoogleSheets
 
       if (ordinal == -1)
       {
-        if (ErrorContext.EqualsIC(dbf.GetEntry("orientation"), "COLUMNS"))
+        if (ErrorContext.EqualsIC(InputItem.GetEntry("orientation"), "COLUMNS"))
         {
           // In COLUMNS orientation, everything after the first character of the column name is
           // parsed as a number.
@@ -538,9 +538,9 @@ namespace GoogleSheets
     /// </summary>
     protected internal void ExpandRangeIfNeeded(Item row, string columnName)
     {
-      string orientation = dbf.GetEntry("Orientation");
+      string orientation = InputItem.GetEntry("Orientation");
 
-      bool check = ErrorContext.ToBool(dbf.GetEntry("AutoAdjustRange"), false);
+      bool check = ErrorContext.ToBool(InputItem.GetEntry("AutoAdjustRange"), false);
 
       if (check)
       {
@@ -556,7 +556,7 @@ namespace GoogleSheets
           //If we got to here, we do not fit in the total dimensions of this sheet.
           int columns = Math.Max(columnIndex, GetColumnCount());
           int rows = Math.Max(rowId, GetRowCount());
-          SheetDimensionsAction.Dispatch(P, dbf, GetSpreadsheetId(), GetSheetId(), columns + "", rows + "");
+          SheetDimensionsAction.Dispatch(Context, InputItem, GetSpreadsheetId(), GetSheetId(), columns + "", rows + "");
         }
       }
     }

@@ -72,7 +72,7 @@ namespace GoogleSheets
       s.F(base.N); //URL parameters.
       s.L(J); //Method
 
-      this.t(base.L, dbf, this, s); //Build the request body.
+      this.SendToListener(base.ResponseStep, InputItem, this, s); //Build the request body.
 
       // DataClient is set only on the sub-SELECT path, so it decides whether per-row results are
       // written or the affected-row count is reported.
@@ -80,7 +80,7 @@ namespace GoogleSheets
 
       if (!check)
       {
-        SqlApiHelpers.WriteResultInfo(Columns, DataClient, ResultRows, P, TargetTableName);
+        SqlApiHelpers.WriteResultInfo(Columns, DataClient, ResultRows, Context, TargetTableName);
       }
       else
       {
@@ -88,8 +88,8 @@ namespace GoogleSheets
 
         if (!check)
         {
-          RecordSetExecutor.WriteAffectedRows(P, U.GetCount());
-          RecordSetExecutor.WriteRecords(P, U);
+          RecordSetExecutor.WriteAffectedRows(Context, U.GetCount());
+          RecordSetExecutor.WriteRecords(Context, U);
         }
         else
         {
@@ -99,7 +99,7 @@ namespace GoogleSheets
 
           if (!check)
           {
-            RecordSetExecutor.WriteAffectedRows(P, 1);
+            RecordSetExecutor.WriteAffectedRows(Context, 1);
           }
         }
       }
@@ -135,7 +135,7 @@ namespace GoogleSheets
 
     public virtual void SkipRow(Item row)
     {
-      P.PushOutput();
+      Context.PushOutput();
     }
 
     //Serializer layer

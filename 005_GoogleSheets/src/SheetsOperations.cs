@@ -24,20 +24,20 @@ namespace GoogleSheets {
 		public override void HandleRows(Item[] rows) {
 			if (rows != null) foreach (Item row in rows) rowsToSend.Add(row);
 			BatchBuilder batch = new BatchBuilder();
-			batch.h("/json/majorDimension", ErrorContext.YI(dbf.GetEntry("Orientation"), "ROWS"), CategoryCatalog<CategoryKind>.G);
+			batch.h("/json/majorDimension", ErrorContext.YI(InputItem.GetEntry("Orientation"), "ROWS"), CategoryCatalog<CategoryKind>.G);
 			int index = 0;
 			foreach (Item row in rowsToSend) {
 				foreach (string column in row.GetNames()) {
 					if (ErrorContext.EqualsIC(column, "Id")) continue;
 					string value = row.GetEntry(column);
 					if (value == null) continue;
-					batch.h("/json/values[" + index + "][" + (this.GetColumnOrdinal(column) - 1) + "]", ConnectionHelpers.FormatDate(dbf, value), CategoryCatalog<CategoryKind>.G);
+					batch.h("/json/values[" + index + "][" + (this.GetColumnOrdinal(column) - 1) + "]", ConnectionHelpers.FormatDate(InputItem, value), CategoryCatalog<CategoryKind>.G);
 				}
 				index++;
 			}
-			dbh = "https://sheets.googleapis.com/v4/spreadsheets/" + GetSpreadsheetId() + "/values/" + ErrorContext.UrlEncode("'" + GetSheetName() + "'!" + Range.ToA1Notation()) + ":append?" + SheetsConnection.BuildWriteQueryString(dbf);
-			dbf.AddEntry("postdata", batch.ToString());
-			dbf.AddEntry("header", "false");
+			dbh = "https://sheets.googleapis.com/v4/spreadsheets/" + GetSpreadsheetId() + "/values/" + ErrorContext.UrlEncode("'" + GetSheetName() + "'!" + Range.ToA1Notation()) + ":append?" + SheetsConnection.BuildWriteQueryString(InputItem);
+			InputItem.AddEntry("postdata", batch.ToString());
+			InputItem.AddEntry("header", "false");
 			J = "POST";
 			N = "/json/updates";
 			singleRowResult = true;
@@ -77,7 +77,7 @@ namespace GoogleSheets {
 			for (int i = 0; i < ids.Length; i++) places[i] = ErrorContext.PM(ids[i]);
 			Array.Sort(places);
 			Array.Reverse(places);
-			string dimension = ErrorContext.EqualsIC(dbf.GetEntry("Orientation"), "COLUMNS") ? "COLUMNS" : "ROWS";
+			string dimension = ErrorContext.EqualsIC(InputItem.GetEntry("Orientation"), "COLUMNS") ? "COLUMNS" : "ROWS";
 			BatchBuilder batch = new BatchBuilder();
 			for (int i = 0; i < places.Length; i++) {
 				string path = "/json/requests[" + i + "]/deleteDimension/range/";
@@ -86,9 +86,9 @@ namespace GoogleSheets {
 				batch.h(path + "startIndex", (places[i] - 1) + "", CategoryCatalog<CategoryKind>.a);
 				batch.h(path + "endIndex", places[i] + "", CategoryCatalog<CategoryKind>.a);
 			}
-			dbh = "https://sheets.googleapis.com/v4/spreadsheets/" + GetSpreadsheetId() + ":batchUpdate" + (ErrorContext.fY(dbf.GetEntry("APIKey")) ? "" : "?key=" + dbf.GetEntry("APIKey"));
-			dbf.AddEntry("postdata", batch.ToString());
-			dbf.AddEntry("header", "false");
+			dbh = "https://sheets.googleapis.com/v4/spreadsheets/" + GetSpreadsheetId() + ":batchUpdate" + (ErrorContext.fY(InputItem.GetEntry("APIKey")) ? "" : "?key=" + InputItem.GetEntry("APIKey"));
+			InputItem.AddEntry("postdata", batch.ToString());
+			InputItem.AddEntry("header", "false");
 			J = "POST";
 			N = "/json/";
 		}
@@ -107,16 +107,16 @@ namespace GoogleSheets {
 			ResultStep step = new ResultStep();
 			SheetsConnection.AddStandardHandlers(null, step);
 			step.L(new SchemaRowProcessor());
-			this.L = step;
-			dbf.AddEntry("TableName", M);
+			this.ResponseStep = step;
+			InputItem.AddEntry("TableName", M);
 			// The schema step knows the key by the name the row writers give the first column.
-			if (ErrorContext.fY(dbf.GetEntry("PrimaryKey"))) dbf.AddEntry("PrimaryKey", ErrorContext.YI(dbf.GetEntry("primaryKeyIdentifier"), "id"));
-			dbh = BuildSpreadsheetUrl() + "?" + SheetsConnection.BuildReadQueryString(dbf);
+			if (ErrorContext.fY(InputItem.GetEntry("PrimaryKey"))) InputItem.AddEntry("PrimaryKey", ErrorContext.YI(InputItem.GetEntry("primaryKeyIdentifier"), "id"));
+			dbh = BuildSpreadsheetUrl() + "?" + SheetsConnection.BuildReadQueryString(InputItem);
 			N = "/json/values";
 		}
 
 		public override void ProcessRow(Item row) {
-			P.PushOutput();
+			Context.PushOutput();
 		}
 	}
 
@@ -127,7 +127,7 @@ namespace GoogleSheets {
 	internal class ListSheetsOperation : SheetsConnection, IApiMethod {
 		public override void Process(IRequestContext context) {
 			Configure(context);
-			string id = ErrorContext.YI(dbf.GetEntry("spreadsheetid"), "");
+			string id = ErrorContext.YI(InputItem.GetEntry("spreadsheetid"), "");
 			if (id.Length == 0) {
 				string[] ids = ErrorContext.KY(ErrorContext.YI(u == null ? null : u.GetConnectionProperty("Spreadsheet"), ""), ",");
 				foreach (string one in ids) if (!ErrorContext.fY(one)) List(one.Trim());
@@ -137,25 +137,25 @@ namespace GoogleSheets {
 		}
 
 		private void List(string spreadsheetId) {
-			Item request = P.NewItem();
-			ConnectionHelpers.CopyParameters(dbf, request);
-			request.AddEntry("url", "https://sheets.googleapis.com/v4/spreadsheets/" + spreadsheetId + "?includeGridData=false" + (ErrorContext.fY(dbf.GetEntry("APIKey")) ? "" : "&key=" + dbf.GetEntry("APIKey")));
+			Item request = Context.NewItem();
+			ConnectionHelpers.CopyParameters(InputItem, request);
+			request.AddEntry("url", "https://sheets.googleapis.com/v4/spreadsheets/" + spreadsheetId + "?includeGridData=false" + (ErrorContext.fY(InputItem.GetEntry("APIKey")) ? "" : "&key=" + InputItem.GetEntry("APIKey")));
 			request.AddEntry("requesttype", "GET");
-			string body = SheetsHttp.Get(P, request);
+			string body = SheetsHttp.Get(Context, request);
 			System.Xml.Linq.XElement root = SheetsHttp.Parse(body);
 			string title = SheetsHttp.Text(root, "properties", "title");
 			foreach (System.Xml.Linq.XElement sheet in SheetsHttp.Items(root, "sheets")) {
-				P.AddOutput("SpreadsheetId", SheetsHttp.Text(root, "spreadsheetId"));
-				P.AddOutput("SpreadsheetName", title);
-				P.AddOutput("SheetId", SheetsHttp.Text(sheet, "properties", "sheetId"));
-				P.AddOutput("SheetName", SheetsHttp.Text(sheet, "properties", "title"));
-				P.AddOutput("SheetIndex", SheetsHttp.Text(sheet, "properties", "index"));
-				P.AddOutput("SheetType", SheetsHttp.Text(sheet, "properties", "sheetType"));
-				P.AddOutput("RowCount", SheetsHttp.Text(sheet, "properties", "gridProperties", "rowCount"));
-				P.AddOutput("ColumnCount", SheetsHttp.Text(sheet, "properties", "gridProperties", "columnCount"));
-				P.AddOutput("FrozenRowCount", SheetsHttp.Text(sheet, "properties", "gridProperties", "frozenRowCount"));
-				P.AddOutput("FrozenColumnCount", SheetsHttp.Text(sheet, "properties", "gridProperties", "frozenColumnCount"));
-				P.PushOutput();
+				Context.AddOutput("SpreadsheetId", SheetsHttp.Text(root, "spreadsheetId"));
+				Context.AddOutput("SpreadsheetName", title);
+				Context.AddOutput("SheetId", SheetsHttp.Text(sheet, "properties", "sheetId"));
+				Context.AddOutput("SheetName", SheetsHttp.Text(sheet, "properties", "title"));
+				Context.AddOutput("SheetIndex", SheetsHttp.Text(sheet, "properties", "index"));
+				Context.AddOutput("SheetType", SheetsHttp.Text(sheet, "properties", "sheetType"));
+				Context.AddOutput("RowCount", SheetsHttp.Text(sheet, "properties", "gridProperties", "rowCount"));
+				Context.AddOutput("ColumnCount", SheetsHttp.Text(sheet, "properties", "gridProperties", "columnCount"));
+				Context.AddOutput("FrozenRowCount", SheetsHttp.Text(sheet, "properties", "gridProperties", "frozenRowCount"));
+				Context.AddOutput("FrozenColumnCount", SheetsHttp.Text(sheet, "properties", "gridProperties", "frozenColumnCount"));
+				Context.PushOutput();
 			}
 		}
 	}

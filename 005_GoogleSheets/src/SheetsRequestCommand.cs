@@ -24,7 +24,7 @@ namespace GoogleSheets
 
     public virtual void AppendRows()
     {
-      this.P.Run(new ConnectionIdEvent(), dbf); //GET
+      this.Context.Run(new ConnectionIdEvent(), InputItem); //GET
     }
 
     //Serializer layer

@@ -18,7 +18,7 @@ namespace GoogleSheets {
 			s.bJ(dbh);
 			s.F(N);
 			s.L(J);
-			this.F(((OperationContext)this).L,dbf,s);
+			this.SendAndPush(((OperationContext)this).ResponseStep,InputItem,s);
 		}
 		/// <summary>
 		/// Empty tag here where the other operations return null.

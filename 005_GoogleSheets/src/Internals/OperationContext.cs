@@ -4,21 +4,21 @@ using EvdeFen.Sql;
 namespace GoogleSheets {
 	/// <summary>
 	/// The base of the connector's operations: Execute runs Process in a context and lets go of
-	/// what the run holds (Release). Configure takes from the context the input item (dbf), the
+	/// what the run holds (Release). Configure keeps the context (Context) and takes from it the input item (InputItem), the
 	/// connection (u, shared as "connection"), the statement (l, shared as "query") and its table
 	/// (M), and makes the request settings (s) and the handlers (InitializeHandlers: the response
-	/// step L and the filter builder d). t and F send the request of the settings through a step:
-	/// t hands each row to a listener that takes rows, as the operation's output row; F pushes
+	/// step ResponseStep and the filter builder d). SendToListener and SendAndPush send the request of the settings through a step:
+	/// SendToListener hands each row to a listener that takes rows, as the operation's output row; SendAndPush pushes
 	/// the rows the step gives as the operation's own.
 	/// </summary>
 	internal abstract class OperationContext : IApiMethod {
-		protected internal IRequestContext P;
+		protected internal IRequestContext Context;
 		protected internal ConnectionHandle u;
-		protected internal Item dbf;
+		protected internal Item InputItem;
 		protected internal ColumnSet dbg = new ColumnSet();
 		protected internal string dbh;
 		protected internal SheetsConnectorSetup dbi;
-		protected internal IApiMethod L;
+		protected internal IApiMethod ResponseStep;
 		protected internal IdColumnFilter d;
 		protected internal SqlParser l;
 		protected internal string M;
@@ -40,11 +40,11 @@ namespace GoogleSheets {
 		}
 
 		public virtual void Configure(IRequestContext context) {
-			P = context;
-			dbf = context.GetInputItem();
+			Context = context;
+			InputItem = context.GetInputItem();
 			u = context.GetObject("connection") as ConnectionHandle;
 			l = context.GetObject("query") as SqlParser;
-			M = l != null && l.GetStatement() != null ? l.GetStatement().GetTableName() : dbf.GetEntry("table");
+			M = l != null && l.GetStatement() != null ? l.GetStatement().GetTableName() : InputItem.GetEntry("table");
 			s = new RequestSettings();
 			InitializeHandlers();
 			if (d != null) d.SetTableName(M);
@@ -57,18 +57,18 @@ namespace GoogleSheets {
 		}
 
 		/// <summary>Sends the request of the settings through the step; each row it gives becomes the output row the listener takes.</summary>
-		protected internal void t(IApiMethod step, Item request, object listener, RequestSettings settings) {
+		protected internal void SendToListener(IApiMethod step, Item request, object listener, RequestSettings settings) {
 			WriteSettings(request, settings);
 			IRowSource sink = listener as IRowSource;
-			P.RunWithListener(step, request, sink == null ? null : new RowForwarder(P, sink));
+			Context.RunWithListener(step, request, sink == null ? null : new RowForwarder(Context, sink));
 		}
 
 		/// <summary>Sends the request of the settings through the step; its rows are pushed as the operation's.</summary>
-		protected internal void F(IApiMethod step, Item request, RequestSettings settings) {
+		protected internal void SendAndPush(IApiMethod step, Item request, RequestSettings settings) {
 			WriteSettings(request, settings);
-			foreach (Item row in P.RunForRows(step, request)) {
-				ConnectionHelpers.CopyParameters(row, P.GetOutputItem());
-				P.PushOutput();
+			foreach (Item row in Context.RunForRows(step, request)) {
+				ConnectionHelpers.CopyParameters(row, Context.GetOutputItem());
+				Context.PushOutput();
 			}
 		}
 
