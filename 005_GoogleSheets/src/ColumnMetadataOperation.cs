@@ -25,17 +25,17 @@ namespace GoogleSheets {
 			Configure(context);
 			// Custom fields are fetched unless IncludeCustomFields is explicitly false.
 			includeCustomFields=ErrorContext.ToBool(((OperationContext)this).u.GetConnectionProperty("IncludeCustomFields"),true);
-			J="get";
-			N="/";
+			HttpMethod="get";
+			RepeatElement="/";
 		}
 
 		public virtual void Send() {
 			BuildRequest();
 			GetColumnCount();
 			if(includeCustomFields) {
-				s.bJ(dbh);
-				s.F(N);
-				s.L(J);
+				s.bJ(Url);
+				s.F(RepeatElement);
+				s.L(HttpMethod);
 				this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,s);
 			}
 			WriteColumnAttributes();

@@ -126,25 +126,25 @@ namespace GoogleSheets {
 			// Without EffectiveFormatBackgroundColor columns, plain values are read from the
 			// /values endpoint. With them, grid data is fetched, with a field mask limited to
 			// formatted values and background colours.
-			dbh = "https://sheets.googleapis.com/v4/spreadsheets/"+((SheetsConnection)this).GetSpreadsheetId();
+			Url = "https://sheets.googleapis.com/v4/spreadsheets/"+((SheetsConnection)this).GetSpreadsheetId();
 			this.CollectColorColumns();
 			this.ResponseStep = SheetsConnection.CreatePipeline(this.colorColumns);
             if (this.colorColumns.B() == 0)
             {
-            	this.dbh += "/values/";
+            	this.Url += "/values/";
 	    	    this.d.B();
-				this.N = "/json/values";
+				this.RepeatElement = "/json/values";
             }
             else
             {
-            	this.dbh += "?includeGridData=true&ranges=";
-	    	    this.N = "/json/sheets/data/rowData";
+            	this.Url += "?includeGridData=true&ranges=";
+	    	    this.RepeatElement = "/json/sheets/data/rowData";
             }
             string queryString = SheetsConnection.BuildReadQueryString(this.InputItem);
             string fields = ErrorContext.UrlEncode("sheets(data.rowData.values(formattedValue,effectiveFormat.backgroundColor))");
             // The sheet name is single-quoted before the A1 range, giving for example 'My
             // Sheet'!A1:C10.
-            this.dbh += "'" + ErrorContext.UrlEncode(this.GetSheetName()) + "'" + "!" + this.Range.ToA1Notation() + (this.colorColumns.B() > 0 ? "&prettyPrint=false&fields=" + fields : "?" + queryString);
+            this.Url += "'" + ErrorContext.UrlEncode(this.GetSheetName()) + "'" + "!" + this.Range.ToA1Notation() + (this.colorColumns.B() > 0 ? "&prettyPrint=false&fields=" + fields : "?" + queryString);
             InputItem.AddEntry("range", Range.ToA1Notation());
         }
 
@@ -230,7 +230,7 @@ namespace GoogleSheets {
 
         public override void BuildRequest()
         {
-            dbh = "https://sheets.googleapis.com/v4/spreadsheets/{0}?includeGridData=false&key={1}";
+            Url = "https://sheets.googleapis.com/v4/spreadsheets/{0}?includeGridData=false&key={1}";
             string spreadsheetId;
             try
             {
@@ -242,7 +242,7 @@ namespace GoogleSheets {
             {
                 throw new ApiException("500", "You must specify at least one Spreadsheet Id while using the APIKey authentication.");
             }
-            dbh = ErrorContext.KM(dbh, spreadsheetId, InputItem.GetEntry("APIKey"));
+            Url = ErrorContext.KM(Url, spreadsheetId, InputItem.GetEntry("APIKey"));
         }
 	}
 	internal class UpdateOperation : PatchOperation, IApiMethod, IDescribed {
@@ -263,7 +263,7 @@ namespace GoogleSheets {
 			batch.h("/json/valueInputOption", InputItem.GetEntry("ValueInputOption"), (CategoryCatalog<CategoryKind>.G));
 			batch.h("/json/responseValueRenderOption", InputItem.GetEntry("ValueRenderOption"), CategoryCatalog<CategoryKind>.G);
 			batch.h("/json/responseDateTimeRenderOption", InputItem.GetEntry("DateTimeRenderOption"), CategoryCatalog<CategoryKind>.G);
-			dbh = "https://sheets.googleapis.com/v4/spreadsheets/" + GetSpreadsheetId() + "/values:batchUpdate";
+			Url = "https://sheets.googleapis.com/v4/spreadsheets/" + GetSpreadsheetId() + "/values:batchUpdate";
 			int index = 0;
 			foreach (Item row in rows) {
 				Item parameters = ApiRequestFactory.K();
@@ -293,8 +293,8 @@ namespace GoogleSheets {
 				}
 			}
 			InputItem.AddEntry("postdata", batch.ToString());
-			J = "POST";
-			N = "/json/";
+			HttpMethod = "POST";
+			RepeatElement = "/json/";
 			InputItem.AddEntry("header", "false");
 		}
 

@@ -20,8 +20,8 @@ namespace GoogleSheets {
 		}
 		public virtual void ConfigureInsert(IRequestContext context) {
 			Configure(context);
-			N="/";
-			J="post";
+			RepeatElement="/";
+			HttpMethod="post";
 		}
 		public virtual void ExecuteInsert() {
 			EvdeFen.Sql.SqlStatement source=GetInsertSource(l);
@@ -41,9 +41,9 @@ namespace GoogleSheets {
 			}
 			// The request is sent only when a request processor is present.
 			if(((OperationContext)this).ResponseStep!=null) {
-				s.bJ(dbh);
-				s.F(N);
-				s.L(J);
+				s.bJ(Url);
+				s.F(RepeatElement);
+				s.L(HttpMethod);
 				this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,s);
 			}
 			// Results of an insert-from-select describe the source rows; otherwise returned

@@ -23,8 +23,8 @@ namespace GoogleSheets {
 		}
 		public virtual void Configure3(IRequestContext context) {
 			Configure(context);
-			N="/";
-			J="get";
+			RepeatElement="/";
+			HttpMethod="get";
 			nextPageToken=InputItem.GetEntry("rows@next");
 			pageProvider=(PageProvider)context.GetObject("PageProvider");
 			// Page size defaults to 500 when unset or unparsable.
@@ -69,7 +69,7 @@ namespace GoogleSheets {
 			for(int index=0;index<dbg.A();index+=1) {
 				EvdeFen.Sql.ColumnInfo column=dbg.W(index);
 				if(!ErrorContext.fY(column.GetExtraInfo("other:aggregate"))) {
-					string aggregatePath=N+column.GetExtraInfo("other:aggregate");
+					string aggregatePath=RepeatElement+column.GetExtraInfo("other:aggregate");
 					base.s.B(column.GetColumnName(),aggregatePath);
 				}
 				string delimitedPath=column.GetExtraInfo("other:delimitedxpath");
@@ -91,9 +91,9 @@ namespace GoogleSheets {
 			}
 			InputItem.AddEntry("usetransformsink","true");
 			InputItem.AddEntry("transform:tableName",((OperationContext)this).M);
-			base.s.bJ(dbh);
-			base.s.F(N);
-			base.s.L(J);
+			base.s.bJ(Url);
+			base.s.F(RepeatElement);
+			base.s.L(HttpMethod);
 		}
 
 		public virtual void OnColumn(EvdeFen.Sql.ColumnInfo column) {

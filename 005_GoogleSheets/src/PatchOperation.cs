@@ -3,7 +3,7 @@ using System;
 namespace GoogleSheets {
 	/// <summary>
 	/// Runs an UPDATE from a sub-SELECT's rows or from subclass rows; sends and reports only when
-	/// dbh is non-empty.
+	/// Url is non-empty.
 	/// </summary>
 	internal abstract class PatchOperation :SheetsConnection,IApiMethod,IDescribed,IWriter,IRowSource{
 		protected internal GrowableList<Item> updateRows=new GrowableList<Item>();
@@ -18,8 +18,8 @@ namespace GoogleSheets {
 		}
 		public virtual void ConfigurePatch(IRequestContext context) {
 			Configure(context);
-			J="patch";
-			N="/";
+			HttpMethod="patch";
+			RepeatElement="/";
 		}
 		public virtual void ExecutePatch() {
 			if(l.GetUpdate().GetSelect()!=null) {
@@ -36,10 +36,10 @@ namespace GoogleSheets {
 			} else {
 				BuildRows();
 			}
-			if(!ErrorContext.fY(dbh)) {
-				s.bJ(dbh);
-				s.F(N);
-				s.L(J);
+			if(!ErrorContext.fY(Url)) {
+				s.bJ(Url);
+				s.F(RepeatElement);
+				s.L(HttpMethod);
 				this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,s);
 				if(tableSource!=null) {
 					SqlApiHelpers.WriteResultInfo(columns,tableSource,updateRows,Context,tableName);

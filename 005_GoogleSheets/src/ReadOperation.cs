@@ -13,17 +13,17 @@ namespace GoogleSheets {
 		}
 		public virtual void Configure7(IRequestContext context) {
 			Configure(context);
-			N="/";
-			J="get";
+			RepeatElement="/";
+			HttpMethod="get";
 			// A continuation link from a previous call, if any, is taken from the request
 			// settings.
 			nextRowsLink=InputItem.GetEntry("rows@next");
 		}
 		public virtual void Send() {
 			BuildRequest();
-			s.bJ(dbh);
-			s.F(N);
-			s.L(J);
+			s.bJ(Url);
+			s.F(RepeatElement);
+			s.L(HttpMethod);
 			this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,s);
 		}
 		public string GetTag() {

@@ -14,7 +14,7 @@ namespace GoogleSheets {
 
             // The sheet is looked up in the destination spreadsheet, because this is called after
             // a copy.
-            dbh = "https://sheets.googleapis.com/v4/spreadsheets/" + context.GetInput("DestinationSpreadsheetId") + ":batchUpdate";
+            Url = "https://sheets.googleapis.com/v4/spreadsheets/" + context.GetInput("DestinationSpreadsheetId") + ":batchUpdate";
 
             BatchBuilder json = new BatchBuilder();
             json.h("/json/includeSpreadsheetInResponse", "false", CategoryCatalog<CategoryKind>.y);
@@ -24,7 +24,7 @@ namespace GoogleSheets {
             json.h("/json/requests[0]/updateSheetProperties//fields", "title", CategoryCatalog<CategoryKind>.G);
 
 
-            request.AddEntry("url", dbh);
+            request.AddEntry("url", Url);
             request.AddEntry("requesttype", "post");
             request.AddEntry("postdata", json.ToString());
 

@@ -16,14 +16,14 @@ namespace GoogleSheets {
 		}
 		public virtual void Configure6(IRequestContext context) {
 			base.Configure(context);
-			J="get";
-			N="/";
+			HttpMethod="get";
+			RepeatElement="/";
 		}
 		public virtual void Send() {
 			BuildRequest();
-			base.s.bJ(dbh);
-			base.s.F(N);
-			base.s.L(J);
+			base.s.bJ(Url);
+			base.s.F(RepeatElement);
+			base.s.L(HttpMethod);
 			this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,base.s);
 		}
 		public string GetTag() {

@@ -35,8 +35,8 @@ namespace GoogleSheets
     public virtual void ConfigureDelete(IRequestContext context)
     {
      this.Configure(context);
-      J = "delete";
-      base.N = "/"; //No additional URL parameters needed.
+      HttpMethod = "delete";
+      base.RepeatElement = "/"; //No additional URL parameters needed.
     }
 
     public virtual void RunDelete()
@@ -68,9 +68,9 @@ namespace GoogleSheets
         DeleteAllRows();
       }
 
-      s.bJ(dbh); //Form fields.
-      s.F(base.N); //URL parameters.
-      s.L(J); //Method
+      s.bJ(Url); //Form fields.
+      s.F(base.RepeatElement); //URL parameters.
+      s.L(HttpMethod); //Method
 
       this.SendToListener(base.ResponseStep, InputItem, this, s); //Build the request body.
 

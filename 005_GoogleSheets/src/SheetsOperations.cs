@@ -35,11 +35,11 @@ namespace GoogleSheets {
 				}
 				index++;
 			}
-			dbh = "https://sheets.googleapis.com/v4/spreadsheets/" + GetSpreadsheetId() + "/values/" + ErrorContext.UrlEncode("'" + GetSheetName() + "'!" + Range.ToA1Notation()) + ":append?" + SheetsConnection.BuildWriteQueryString(InputItem);
+			Url = "https://sheets.googleapis.com/v4/spreadsheets/" + GetSpreadsheetId() + "/values/" + ErrorContext.UrlEncode("'" + GetSheetName() + "'!" + Range.ToA1Notation()) + ":append?" + SheetsConnection.BuildWriteQueryString(InputItem);
 			InputItem.AddEntry("postdata", batch.ToString());
 			InputItem.AddEntry("header", "false");
-			J = "POST";
-			N = "/json/updates";
+			HttpMethod = "POST";
+			RepeatElement = "/json/updates";
 			singleRowResult = true;
 		}
 
@@ -86,11 +86,11 @@ namespace GoogleSheets {
 				batch.h(path + "startIndex", (places[i] - 1) + "", CategoryCatalog<CategoryKind>.a);
 				batch.h(path + "endIndex", places[i] + "", CategoryCatalog<CategoryKind>.a);
 			}
-			dbh = "https://sheets.googleapis.com/v4/spreadsheets/" + GetSpreadsheetId() + ":batchUpdate" + (ErrorContext.fY(InputItem.GetEntry("APIKey")) ? "" : "?key=" + InputItem.GetEntry("APIKey"));
+			Url = "https://sheets.googleapis.com/v4/spreadsheets/" + GetSpreadsheetId() + ":batchUpdate" + (ErrorContext.fY(InputItem.GetEntry("APIKey")) ? "" : "?key=" + InputItem.GetEntry("APIKey"));
 			InputItem.AddEntry("postdata", batch.ToString());
 			InputItem.AddEntry("header", "false");
-			J = "POST";
-			N = "/json/";
+			HttpMethod = "POST";
+			RepeatElement = "/json/";
 		}
 
 		public override void DeleteRow(Item row) {
@@ -111,8 +111,8 @@ namespace GoogleSheets {
 			InputItem.AddEntry("TableName", M);
 			// The schema step knows the key by the name the row writers give the first column.
 			if (ErrorContext.fY(InputItem.GetEntry("PrimaryKey"))) InputItem.AddEntry("PrimaryKey", ErrorContext.YI(InputItem.GetEntry("primaryKeyIdentifier"), "id"));
-			dbh = BuildSpreadsheetUrl() + "?" + SheetsConnection.BuildReadQueryString(InputItem);
-			N = "/json/values";
+			Url = BuildSpreadsheetUrl() + "?" + SheetsConnection.BuildReadQueryString(InputItem);
+			RepeatElement = "/json/values";
 		}
 
 		public override void ProcessRow(Item row) {

@@ -10,14 +10,14 @@ namespace GoogleSheets {
 		}
 		public virtual void Configure2(IRequestContext context) {
 			Configure(context);
-			N="/";
-			J="get";
+			RepeatElement="/";
+			HttpMethod="get";
 		}
 		public virtual void Send() {
 			BuildRequest();
-			s.bJ(dbh);
-			s.F(N);
-			s.L(J);
+			s.bJ(Url);
+			s.F(RepeatElement);
+			s.L(HttpMethod);
 			this.SendAndPush(((OperationContext)this).ResponseStep,InputItem,s);
 		}
 		/// <summary>

@@ -6,7 +6,7 @@ namespace GoogleSheets {
 	/// The base of the connector's operations: Execute runs Process in a context and lets go of
 	/// what the run holds (Release). Configure keeps the context (Context) and takes from it the input item (InputItem), the
 	/// connection (u, shared as "connection"), the statement (l, shared as "query") and its table
-	/// (M), and makes the request settings (s) and the handlers (InitializeHandlers: the response
+	/// (M), and makes the request settings (s, from Url, RepeatElement and HttpMethod) and the handlers (InitializeHandlers: the response
 	/// step ResponseStep and the filter builder d). SendToListener and SendAndPush send the request of the settings through a step:
 	/// SendToListener hands each row to a listener that takes rows, as the operation's output row; SendAndPush pushes
 	/// the rows the step gives as the operation's own.
@@ -16,14 +16,14 @@ namespace GoogleSheets {
 		protected internal ConnectionHandle u;
 		protected internal Item InputItem;
 		protected internal ColumnSet dbg = new ColumnSet();
-		protected internal string dbh;
+		protected internal string Url;
 		protected internal SheetsConnectorSetup dbi;
 		protected internal IApiMethod ResponseStep;
 		protected internal IdColumnFilter d;
 		protected internal SqlParser l;
 		protected internal string M;
-		protected internal string N = "/";
-		protected internal string J = "get";
+		protected internal string RepeatElement = "/";
+		protected internal string HttpMethod = "get";
 		protected internal ExpressionList<Item> U = new ExpressionList<Item>();
 		protected internal RequestSettings s;
 
