@@ -34,8 +34,8 @@ namespace GoogleSheets {
 			GetColumnCount();
 			if(includeCustomFields) {
 				s.bJ(Url);
-				s.F(RepeatElement);
-				s.L(HttpMethod);
+				s.AddRepeatElement(RepeatElement);
+				s.SetRequestType(HttpMethod);
 				this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,s);
 			}
 			WriteColumnAttributes();

@@ -42,8 +42,8 @@ namespace GoogleSheets {
 			// The request is sent only when a request processor is present.
 			if(((OperationContext)this).ResponseStep!=null) {
 				s.bJ(Url);
-				s.F(RepeatElement);
-				s.L(HttpMethod);
+				s.AddRepeatElement(RepeatElement);
+				s.SetRequestType(HttpMethod);
 				this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,s);
 			}
 			// Results of an insert-from-select describe the source rows; otherwise returned

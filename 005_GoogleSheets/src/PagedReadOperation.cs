@@ -70,11 +70,11 @@ namespace GoogleSheets {
 				EvdeFen.Sql.ColumnInfo column=dbg.W(index);
 				if(!ErrorContext.fY(column.GetExtraInfo("other:aggregate"))) {
 					string aggregatePath=RepeatElement+column.GetExtraInfo("other:aggregate");
-					base.s.B(column.GetColumnName(),aggregatePath);
+					base.s.AddAggregatePath(column.GetColumnName(),aggregatePath);
 				}
 				string delimitedPath=column.GetExtraInfo("other:delimitedxpath");
 				if(!ErrorContext.fY(delimitedPath)) {
-					base.s.R(column.GetColumnName(),delimitedPath);
+					base.s.AddDelimitedPath(column.GetColumnName(),delimitedPath);
 				}
 				OnColumn(column);
 			}
@@ -92,8 +92,8 @@ namespace GoogleSheets {
 			InputItem.AddEntry("usetransformsink","true");
 			InputItem.AddEntry("transform:tableName",((OperationContext)this).M);
 			base.s.bJ(Url);
-			base.s.F(RepeatElement);
-			base.s.L(HttpMethod);
+			base.s.AddRepeatElement(RepeatElement);
+			base.s.SetRequestType(HttpMethod);
 		}
 
 		public virtual void OnColumn(EvdeFen.Sql.ColumnInfo column) {

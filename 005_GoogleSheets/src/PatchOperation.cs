@@ -38,8 +38,8 @@ namespace GoogleSheets {
 			}
 			if(!ErrorContext.fY(Url)) {
 				s.bJ(Url);
-				s.F(RepeatElement);
-				s.L(HttpMethod);
+				s.AddRepeatElement(RepeatElement);
+				s.SetRequestType(HttpMethod);
 				this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,s);
 				if(tableSource!=null) {
 					SqlApiHelpers.WriteResultInfo(columns,tableSource,updateRows,Context,tableName);

@@ -22,8 +22,8 @@ namespace GoogleSheets {
 		public virtual void Send() {
 			BuildRequest();
 			s.bJ(Url);
-			s.F(RepeatElement);
-			s.L(HttpMethod);
+			s.AddRepeatElement(RepeatElement);
+			s.SetRequestType(HttpMethod);
 			this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,s);
 		}
 		public string GetTag() {

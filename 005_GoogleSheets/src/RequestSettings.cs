@@ -82,12 +82,6 @@ namespace GoogleSheets
 			this.repeatElements.Add(c);
 		}
 
-		/// <summary>The operations' short names: F adds a repeat path, L sets the request type, B and R add aggregate and delimited paths of a column.</summary>
-		public void F(string c) { this.AddRepeatElement(c); }
-		public void L(string c) { this.SetRequestType(c); }
-		public void B(string c, string e) { this.AddAggregatePath(c, e); }
-		public void R(string c, string e) { this.AddDelimitedPath(c, e); }
-
 		public string GetPostData()
 		{
 			string c = this.postData;

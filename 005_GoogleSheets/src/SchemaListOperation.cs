@@ -22,8 +22,8 @@ namespace GoogleSheets {
 		public virtual void Send() {
 			BuildRequest();
 			base.s.bJ(Url);
-			base.s.F(RepeatElement);
-			base.s.L(HttpMethod);
+			base.s.AddRepeatElement(RepeatElement);
+			base.s.SetRequestType(HttpMethod);
 			this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,base.s);
 		}
 		public string GetTag() {

@@ -21,8 +21,8 @@ namespace GoogleSheets {
 		public virtual void SendRequest() {
 			LoadSchemas();
 			base.s.bJ(Url);
-			base.s.F(RepeatElement);
-			base.s.L(HttpMethod);
+			base.s.AddRepeatElement(RepeatElement);
+			base.s.SetRequestType(HttpMethod);
 			this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,base.s);
 		}
 		public virtual void WriteSchemaRows() {

@@ -69,8 +69,8 @@ namespace GoogleSheets
       }
 
       s.bJ(Url); //Form fields.
-      s.F(base.RepeatElement); //URL parameters.
-      s.L(HttpMethod); //Method
+      s.AddRepeatElement(base.RepeatElement); //URL parameters.
+      s.SetRequestType(HttpMethod); //Method
 
       this.SendToListener(base.ResponseStep, InputItem, this, s); //Build the request body.
 

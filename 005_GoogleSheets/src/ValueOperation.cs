@@ -16,8 +16,8 @@ namespace GoogleSheets {
 		public virtual void Send() {
 			BuildRequest();
 			s.bJ(Url);
-			s.F(RepeatElement);
-			s.L(HttpMethod);
+			s.AddRepeatElement(RepeatElement);
+			s.SetRequestType(HttpMethod);
 			this.SendAndPush(((OperationContext)this).ResponseStep,InputItem,s);
 		}
 		/// <summary>
