@@ -33,10 +33,10 @@ namespace GoogleSheets {
 			BuildRequest();
 			GetColumnCount();
 			if(includeCustomFields) {
-				s.bJ(Url);
-				s.AddRepeatElement(RepeatElement);
-				s.SetRequestType(HttpMethod);
-				this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,s);
+				Settings.bJ(Url);
+				Settings.AddRepeatElement(RepeatElement);
+				Settings.SetRequestType(HttpMethod);
+				this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,Settings);
 			}
 			WriteColumnAttributes();
 		}

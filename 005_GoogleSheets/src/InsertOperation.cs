@@ -41,10 +41,10 @@ namespace GoogleSheets {
 			}
 			// The request is sent only when a request processor is present.
 			if(((OperationContext)this).ResponseStep!=null) {
-				s.bJ(Url);
-				s.AddRepeatElement(RepeatElement);
-				s.SetRequestType(HttpMethod);
-				this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,s);
+				Settings.bJ(Url);
+				Settings.AddRepeatElement(RepeatElement);
+				Settings.SetRequestType(HttpMethod);
+				this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,Settings);
 			}
 			// Results of an insert-from-select describe the source rows; otherwise returned
 			// records or a single affected row are reported.

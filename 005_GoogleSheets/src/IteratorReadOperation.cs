@@ -26,7 +26,7 @@ namespace GoogleSheets {
 					processor=((OperationContext)this).ResponseStep;
 				}
 				iterator=new IteratorState();
-				Context.SetObject("OpSettings",((OperationContext)this).s);
+				Context.SetObject("OpSettings",((OperationContext)this).Settings);
 				iterator.Rows=Context.RunAsIterator(processor,InputItem);
 				int timeout=ErrorContext.ToInt(Context.GetInput("Timeout"),300);
 				// Timeout is never below 300, e.g. 120 becomes 300 and 600 stays 600.

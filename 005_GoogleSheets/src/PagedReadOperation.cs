@@ -35,7 +35,7 @@ namespace GoogleSheets {
 		public virtual void Send() {
 			GetSpreadsheetId();
 			if(sendRequest) {
-				this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,base.s);
+				this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,base.Settings);
 			}
 		}
 		protected internal virtual void GetSpreadsheetId() {
@@ -70,11 +70,11 @@ namespace GoogleSheets {
 				EvdeFen.Sql.ColumnInfo column=dbg.W(index);
 				if(!ErrorContext.fY(column.GetExtraInfo("other:aggregate"))) {
 					string aggregatePath=RepeatElement+column.GetExtraInfo("other:aggregate");
-					base.s.AddAggregatePath(column.GetColumnName(),aggregatePath);
+					base.Settings.AddAggregatePath(column.GetColumnName(),aggregatePath);
 				}
 				string delimitedPath=column.GetExtraInfo("other:delimitedxpath");
 				if(!ErrorContext.fY(delimitedPath)) {
-					base.s.AddDelimitedPath(column.GetColumnName(),delimitedPath);
+					base.Settings.AddDelimitedPath(column.GetColumnName(),delimitedPath);
 				}
 				OnColumn(column);
 			}
@@ -91,9 +91,9 @@ namespace GoogleSheets {
 			}
 			InputItem.AddEntry("usetransformsink","true");
 			InputItem.AddEntry("transform:tableName",((OperationContext)this).M);
-			base.s.bJ(Url);
-			base.s.AddRepeatElement(RepeatElement);
-			base.s.SetRequestType(HttpMethod);
+			base.Settings.bJ(Url);
+			base.Settings.AddRepeatElement(RepeatElement);
+			base.Settings.SetRequestType(HttpMethod);
 		}
 
 		public virtual void OnColumn(EvdeFen.Sql.ColumnInfo column) {

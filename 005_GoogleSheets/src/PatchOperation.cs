@@ -37,10 +37,10 @@ namespace GoogleSheets {
 				BuildRows();
 			}
 			if(!ErrorContext.fY(Url)) {
-				s.bJ(Url);
-				s.AddRepeatElement(RepeatElement);
-				s.SetRequestType(HttpMethod);
-				this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,s);
+				Settings.bJ(Url);
+				Settings.AddRepeatElement(RepeatElement);
+				Settings.SetRequestType(HttpMethod);
+				this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,Settings);
 				if(tableSource!=null) {
 					SqlApiHelpers.WriteResultInfo(columns,tableSource,updateRows,Context,tableName);
 				} else {

@@ -21,10 +21,10 @@ namespace GoogleSheets {
 		}
 		public virtual void Send() {
 			BuildRequest();
-			s.bJ(Url);
-			s.AddRepeatElement(RepeatElement);
-			s.SetRequestType(HttpMethod);
-			this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,s);
+			Settings.bJ(Url);
+			Settings.AddRepeatElement(RepeatElement);
+			Settings.SetRequestType(HttpMethod);
+			this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,Settings);
 		}
 		public string GetTag() {
 			string tag=null;

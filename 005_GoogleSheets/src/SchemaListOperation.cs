@@ -21,10 +21,10 @@ namespace GoogleSheets {
 		}
 		public virtual void Send() {
 			BuildRequest();
-			base.s.bJ(Url);
-			base.s.AddRepeatElement(RepeatElement);
-			base.s.SetRequestType(HttpMethod);
-			this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,base.s);
+			base.Settings.bJ(Url);
+			base.Settings.AddRepeatElement(RepeatElement);
+			base.Settings.SetRequestType(HttpMethod);
+			this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,base.Settings);
 		}
 		public string GetTag() {
 			string tag=null;

@@ -20,10 +20,10 @@ namespace GoogleSheets {
 		}
 		public virtual void SendRequest() {
 			LoadSchemas();
-			base.s.bJ(Url);
-			base.s.AddRepeatElement(RepeatElement);
-			base.s.SetRequestType(HttpMethod);
-			this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,base.s);
+			base.Settings.bJ(Url);
+			base.Settings.AddRepeatElement(RepeatElement);
+			base.Settings.SetRequestType(HttpMethod);
+			this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,base.Settings);
 		}
 		public virtual void WriteSchemaRows() {
 			ItemEnumerator<TableDescriptor> schemaEnumerator=schemas.CreateEnumerator();

@@ -68,11 +68,11 @@ namespace GoogleSheets
         DeleteAllRows();
       }
 
-      s.bJ(Url); //Form fields.
-      s.AddRepeatElement(base.RepeatElement); //URL parameters.
-      s.SetRequestType(HttpMethod); //Method
+      Settings.bJ(Url); //Form fields.
+      Settings.AddRepeatElement(base.RepeatElement); //URL parameters.
+      Settings.SetRequestType(HttpMethod); //Method
 
-      this.SendToListener(base.ResponseStep, InputItem, this, s); //Build the request body.
+      this.SendToListener(base.ResponseStep, InputItem, this, Settings); //Build the request body.
 
       // DataClient is set only on the sub-SELECT path, so it decides whether per-row results are
       // written or the affected-row count is reported.

@@ -15,10 +15,10 @@ namespace GoogleSheets {
 		}
 		public virtual void Send() {
 			BuildRequest();
-			s.bJ(Url);
-			s.AddRepeatElement(RepeatElement);
-			s.SetRequestType(HttpMethod);
-			this.SendAndPush(((OperationContext)this).ResponseStep,InputItem,s);
+			Settings.bJ(Url);
+			Settings.AddRepeatElement(RepeatElement);
+			Settings.SetRequestType(HttpMethod);
+			this.SendAndPush(((OperationContext)this).ResponseStep,InputItem,Settings);
 		}
 		/// <summary>
 		/// Empty tag here where the other operations return null.

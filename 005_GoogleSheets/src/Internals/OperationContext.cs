@@ -6,7 +6,7 @@ namespace GoogleSheets {
 	/// The base of the connector's operations: Execute runs Process in a context and lets go of
 	/// what the run holds (Release). Configure keeps the context (Context) and takes from it the input item (InputItem), the
 	/// connection (u, shared as "connection"), the statement (l, shared as "query") and its table
-	/// (M), and makes the request settings (s, from Url, RepeatElement and HttpMethod) and the handlers (InitializeHandlers: the response
+	/// (M), and makes the request settings (Settings, from Url, RepeatElement and HttpMethod) and the handlers (InitializeHandlers: the response
 	/// step ResponseStep and the filter builder d). SendToListener and SendAndPush send the request of the settings through a step:
 	/// SendToListener hands each row to a listener that takes rows, as the operation's output row; SendAndPush pushes
 	/// the rows the step gives as the operation's own.
@@ -25,7 +25,7 @@ namespace GoogleSheets {
 		protected internal string RepeatElement = "/";
 		protected internal string HttpMethod = "get";
 		protected internal ExpressionList<Item> U = new ExpressionList<Item>();
-		protected internal RequestSettings s;
+		protected internal RequestSettings Settings;
 
 		public void Execute(IRequestContext context) {
 			try {
@@ -45,7 +45,7 @@ namespace GoogleSheets {
 			u = context.GetObject("connection") as ConnectionHandle;
 			l = context.GetObject("query") as SqlParser;
 			M = l != null && l.GetStatement() != null ? l.GetStatement().GetTableName() : InputItem.GetEntry("table");
-			s = new RequestSettings();
+			Settings = new RequestSettings();
 			InitializeHandlers();
 			if (d != null) d.SetTableName(M);
 		}
