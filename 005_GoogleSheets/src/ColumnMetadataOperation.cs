@@ -36,7 +36,7 @@ namespace GoogleSheets {
 				Settings.bJ(Url);
 				Settings.AddRepeatElement(RepeatElement);
 				Settings.SetRequestType(HttpMethod);
-				this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,Settings);
+				this.SendToListener(ResponseStep,InputItem,this,Settings);
 			}
 			WriteColumnAttributes();
 		}

@@ -40,11 +40,11 @@ namespace GoogleSheets {
 				BuildRows();
 			}
 			// The request is sent only when a request processor is present.
-			if(((OperationContext)this).ResponseStep!=null) {
+			if(ResponseStep!=null) {
 				Settings.bJ(Url);
 				Settings.AddRepeatElement(RepeatElement);
 				Settings.SetRequestType(HttpMethod);
-				this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,Settings);
+				this.SendToListener(ResponseStep,InputItem,this,Settings);
 			}
 			// Results of an insert-from-select describe the source rows; otherwise returned
 			// records or a single affected row are reported.

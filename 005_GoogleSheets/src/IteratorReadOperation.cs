@@ -23,10 +23,10 @@ namespace GoogleSheets {
 			} else {
 				GetSpreadsheetId();
 				if(processor==null) {
-					processor=((OperationContext)this).ResponseStep;
+					processor=ResponseStep;
 				}
 				iterator=new IteratorState();
-				Context.SetObject("OpSettings",((OperationContext)this).Settings);
+				Context.SetObject("OpSettings",Settings);
 				iterator.Rows=Context.RunAsIterator(processor,InputItem);
 				int timeout=ErrorContext.ToInt(Context.GetInput("Timeout"),300);
 				// Timeout is never below 300, e.g. 120 becomes 300 and 600 stays 600.

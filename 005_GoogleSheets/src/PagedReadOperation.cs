@@ -35,7 +35,7 @@ namespace GoogleSheets {
 		public virtual void Send() {
 			GetSpreadsheetId();
 			if(sendRequest) {
-				this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,base.Settings);
+				this.SendToListener(ResponseStep,InputItem,this,base.Settings);
 			}
 		}
 		protected internal virtual void GetSpreadsheetId() {

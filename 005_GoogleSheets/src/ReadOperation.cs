@@ -24,7 +24,7 @@ namespace GoogleSheets {
 			Settings.bJ(Url);
 			Settings.AddRepeatElement(RepeatElement);
 			Settings.SetRequestType(HttpMethod);
-			this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,Settings);
+			this.SendToListener(ResponseStep,InputItem,this,Settings);
 		}
 		public string GetTag() {
 			string tag=null;

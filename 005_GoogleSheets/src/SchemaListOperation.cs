@@ -24,7 +24,7 @@ namespace GoogleSheets {
 			base.Settings.bJ(Url);
 			base.Settings.AddRepeatElement(RepeatElement);
 			base.Settings.SetRequestType(HttpMethod);
-			this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,base.Settings);
+			this.SendToListener(ResponseStep,InputItem,this,base.Settings);
 		}
 		public string GetTag() {
 			string tag=null;

@@ -23,7 +23,7 @@ namespace GoogleSheets {
 			base.Settings.bJ(Url);
 			base.Settings.AddRepeatElement(RepeatElement);
 			base.Settings.SetRequestType(HttpMethod);
-			this.SendToListener(((OperationContext)this).ResponseStep,InputItem,this,base.Settings);
+			this.SendToListener(ResponseStep,InputItem,this,base.Settings);
 		}
 		public virtual void WriteSchemaRows() {
 			ItemEnumerator<TableDescriptor> schemaEnumerator=schemas.CreateEnumerator();

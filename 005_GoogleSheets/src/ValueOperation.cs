@@ -18,7 +18,7 @@ namespace GoogleSheets {
 			Settings.bJ(Url);
 			Settings.AddRepeatElement(RepeatElement);
 			Settings.SetRequestType(HttpMethod);
-			this.SendAndPush(((OperationContext)this).ResponseStep,InputItem,Settings);
+			this.SendAndPush(ResponseStep,InputItem,Settings);
 		}
 		/// <summary>
 		/// Empty tag here where the other operations return null.
