@@ -33,7 +33,7 @@ namespace GoogleSheets {
 			BuildRequest();
 			GetColumnCount();
 			if(includeCustomFields) {
-				Settings.bJ(Url);
+				Settings.SetUrl(Url);
 				Settings.AddRepeatElement(RepeatElement);
 				Settings.SetRequestType(HttpMethod);
 				this.SendToListener(ResponseStep,InputItem,this,Settings);

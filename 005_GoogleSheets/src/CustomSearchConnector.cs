@@ -97,7 +97,7 @@ namespace GoogleSheets
 				settings = new HttpClientSettings(context.GetInputItem());
 				//Set the content type of the connection.
 				settings.p(JsonContentType);
-				settings.bJ(requestUrl);
+				settings.SetUrl(requestUrl);
 				executor = new HttpExecutor();
 				httpRequest = new HttpRequest(settings);
 				httpRequest.B(executor);

@@ -377,7 +377,7 @@ namespace GoogleSheets
 
             response = new HttpClientSettings(currentOperationState.GetInputItem());
             request = new HttpRequest(response);
-            response.bJ(serviceUrl.ToString());
+            response.SetUrl(serviceUrl.ToString());
 
             // The request is released in the finally block whether or not the GET throws.
             try
@@ -632,7 +632,7 @@ namespace GoogleSheets
                 serviceUrl.bH(ErrorContext.UrlEncode(currentOperationState.GetInput("language")));
 			}
             
-            response.bJ(serviceUrl.ToString());
+            response.SetUrl(serviceUrl.ToString());
             
             // Unlike the directions call, the request is not released in a finally block here.
             tmpResult = new HttpExecutor().R(request, "GET");

@@ -41,7 +41,7 @@ namespace GoogleSheets {
 			}
 			// The request is sent only when a request processor is present.
 			if(ResponseStep!=null) {
-				Settings.bJ(Url);
+				Settings.SetUrl(Url);
 				Settings.AddRepeatElement(RepeatElement);
 				Settings.SetRequestType(HttpMethod);
 				this.SendToListener(ResponseStep,InputItem,this,Settings);

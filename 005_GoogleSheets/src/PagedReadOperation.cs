@@ -91,7 +91,7 @@ namespace GoogleSheets {
 			}
 			InputItem.AddEntry("usetransformsink","true");
 			InputItem.AddEntry("transform:tableName",((OperationContext)this).M);
-			base.Settings.bJ(Url);
+			base.Settings.SetUrl(Url);
 			base.Settings.AddRepeatElement(RepeatElement);
 			base.Settings.SetRequestType(HttpMethod);
 		}

@@ -37,7 +37,7 @@ namespace GoogleSheets {
 				BuildRows();
 			}
 			if(!ErrorContext.fY(Url)) {
-				Settings.bJ(Url);
+				Settings.SetUrl(Url);
 				Settings.AddRepeatElement(RepeatElement);
 				Settings.SetRequestType(HttpMethod);
 				this.SendToListener(ResponseStep,InputItem,this,Settings);

@@ -21,7 +21,7 @@ namespace GoogleSheets {
 		}
 		public virtual void Send() {
 			BuildRequest();
-			Settings.bJ(Url);
+			Settings.SetUrl(Url);
 			Settings.AddRepeatElement(RepeatElement);
 			Settings.SetRequestType(HttpMethod);
 			this.SendToListener(ResponseStep,InputItem,this,Settings);

@@ -21,7 +21,7 @@ namespace GoogleSheets {
 		}
 		public virtual void Send() {
 			BuildRequest();
-			base.Settings.bJ(Url);
+			base.Settings.SetUrl(Url);
 			base.Settings.AddRepeatElement(RepeatElement);
 			base.Settings.SetRequestType(HttpMethod);
 			this.SendToListener(ResponseStep,InputItem,this,base.Settings);

@@ -20,7 +20,7 @@ namespace GoogleSheets {
 		}
 		public virtual void SendRequest() {
 			LoadSchemas();
-			base.Settings.bJ(Url);
+			base.Settings.SetUrl(Url);
 			base.Settings.AddRepeatElement(RepeatElement);
 			base.Settings.SetRequestType(HttpMethod);
 			this.SendToListener(ResponseStep,InputItem,this,base.Settings);

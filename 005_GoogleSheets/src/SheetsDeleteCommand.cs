@@ -68,7 +68,7 @@ namespace GoogleSheets
         DeleteAllRows();
       }
 
-      Settings.bJ(Url); //Form fields.
+      Settings.SetUrl(Url); //Form fields.
       Settings.AddRepeatElement(base.RepeatElement); //URL parameters.
       Settings.SetRequestType(HttpMethod); //Method
 

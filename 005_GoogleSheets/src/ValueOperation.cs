@@ -15,7 +15,7 @@ namespace GoogleSheets {
 		}
 		public virtual void Send() {
 			BuildRequest();
-			Settings.bJ(Url);
+			Settings.SetUrl(Url);
 			Settings.AddRepeatElement(RepeatElement);
 			Settings.SetRequestType(HttpMethod);
 			this.SendAndPush(ResponseStep,InputItem,Settings);

@@ -51,7 +51,7 @@ namespace GoogleSheets
 			{
 				url.bH("&key=" + ErrorContext.UrlEncode(apiKey));
 			}
-			settings.bJ(url.ToString());
+			settings.SetUrl(url.ToString());
 			HttpRequest request = new HttpRequest(settings);
 			string response = new HttpExecutor().R(request, "GET");
 			//Read the response.

@@ -7,7 +7,7 @@ namespace GoogleSheets {
 	}
 
 	/// <summary>
-	/// The settings of one HTTP request of an operation: its URL (age, set with bJ). RequestSettings
+	/// The settings of one HTTP request of an operation: its URL (age, set with SetUrl). RequestSettings
 	/// adds the method, the body and the paths the response is read at.
 	/// </summary>
 	internal partial class HttpClientSettings {
@@ -20,7 +20,7 @@ namespace GoogleSheets {
 			if (settings != null && !ErrorContext.fY(settings.GetEntry("url"))) age = settings.GetEntry("url");
 		}
 
-		public void bJ(string url) { age = url ?? ""; }
+		public void SetUrl(string url) { age = url ?? ""; }
 		public string GetUrl() { return age; }
 	}
 }
