@@ -126,9 +126,9 @@ namespace GoogleSheets
 				this.baseUrl = c.GetEntry("baseurl");
 			}
 
-			if (ErrorContext.fY(this.age) && !ErrorContext.fY(c.GetEntry("url")))
+			if (ErrorContext.fY(this.requestUrl) && !ErrorContext.fY(c.GetEntry("url")))
 			{
-				this.age = c.GetEntry("url");
+				this.requestUrl = c.GetEntry("url");
 			}
 
 			// Once true, this flag is never read again; a stored false lets a later call reread

@@ -7,21 +7,21 @@ namespace GoogleSheets {
 	}
 
 	/// <summary>
-	/// The settings of one HTTP request of an operation: its URL (age, set with SetUrl). RequestSettings
+	/// The settings of one HTTP request of an operation: its URL (requestUrl, set with SetUrl). RequestSettings
 	/// adds the method, the body and the paths the response is read at.
 	/// </summary>
 	internal partial class HttpClientSettings {
-		protected internal string age = "";
+		protected internal string requestUrl = "";
 
 		public HttpClientSettings() { }
 
 		/// <summary>Takes the URL of a request's settings item ("url").</summary>
 		public HttpClientSettings(Item settings) {
-			if (settings != null && !ErrorContext.fY(settings.GetEntry("url"))) age = settings.GetEntry("url");
+			if (settings != null && !ErrorContext.fY(settings.GetEntry("url"))) requestUrl = settings.GetEntry("url");
 		}
 
-		public void SetUrl(string url) { age = url ?? ""; }
-		public string GetUrl() { return age; }
+		public void SetUrl(string url) { requestUrl = url ?? ""; }
+		public string GetUrl() { return requestUrl; }
 	}
 }
 
