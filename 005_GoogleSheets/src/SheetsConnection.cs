@@ -80,7 +80,7 @@ namespace GoogleSheets
     {
       base.ResponseStep = new ResultStep(); //Response Object Serializer
       base.d = new IdColumnFilter();
-      dbi = new SheetsConnectorSetup();
+      Setup = new SheetsConnectorSetup();
       AddStandardHandlers(null, (ResultStep)(base.ResponseStep));
     }
 

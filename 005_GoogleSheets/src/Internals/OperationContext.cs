@@ -17,7 +17,7 @@ namespace GoogleSheets {
 		protected internal Item InputItem;
 		protected internal ColumnSet dbg = new ColumnSet();
 		protected internal string Url;
-		protected internal SheetsConnectorSetup dbi;
+		protected internal SheetsConnectorSetup Setup;
 		protected internal IApiMethod ResponseStep;
 		protected internal IdColumnFilter d;
 		protected internal SqlParser l;
@@ -103,7 +103,7 @@ namespace GoogleSheets {
 		}
 	}
 
-	/// <summary>The setup of the connector an operation was made with (kept in dbi; nothing reads it yet).</summary>
+	/// <summary>The setup of the connector an operation was made with (kept in Setup; nothing reads it yet).</summary>
 	internal sealed class SheetsConnectorSetup {
 	}
 
