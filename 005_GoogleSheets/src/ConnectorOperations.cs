@@ -302,7 +302,7 @@ namespace GoogleSheets {
 		}
 
 		public override void FlushRows(Item row) {
-			U.Add(row);
+			Records.Add(row);
 		}
 	}
 

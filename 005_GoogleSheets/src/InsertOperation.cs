@@ -51,9 +51,9 @@ namespace GoogleSheets {
 			if(rowSource!=null) {
 				SqlApiHelpers.WriteResultInfo(columns,rowSource,pendingRows,Context,tableName);
 			} else {
-				if(U.GetCount()>0) {
-					RecordSetExecutor.WriteAffectedRows(Context,U.GetCount());
-					RecordSetExecutor.WriteRecords(Context,U);
+				if(Records.GetCount()>0) {
+					RecordSetExecutor.WriteAffectedRows(Context,Records.GetCount());
+					RecordSetExecutor.WriteRecords(Context,Records);
 				} else {
 					if(singleRowResult) {
 						RecordSetExecutor.WriteAffectedRows(Context,1);

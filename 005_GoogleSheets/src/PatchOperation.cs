@@ -44,9 +44,9 @@ namespace GoogleSheets {
 				if(tableSource!=null) {
 					SqlApiHelpers.WriteResultInfo(columns,tableSource,updateRows,Context,tableName);
 				} else {
-					if(U.GetCount()>0) {
-						RecordSetExecutor.WriteAffectedRows(Context,U.GetCount());
-						RecordSetExecutor.WriteRecords(Context,U);
+					if(Records.GetCount()>0) {
+						RecordSetExecutor.WriteAffectedRows(Context,Records.GetCount());
+						RecordSetExecutor.WriteRecords(Context,Records);
 					} else {
 						if(singleRowResult) {
 							RecordSetExecutor.WriteAffectedRows(Context,1);

@@ -84,12 +84,12 @@ namespace GoogleSheets
       }
       else
       {
-        check = U.GetCount() <= 0;
+        check = Records.GetCount() <= 0;
 
         if (!check)
         {
-          RecordSetExecutor.WriteAffectedRows(Context, U.GetCount());
-          RecordSetExecutor.WriteRecords(Context, U);
+          RecordSetExecutor.WriteAffectedRows(Context, Records.GetCount());
+          RecordSetExecutor.WriteRecords(Context, Records);
         }
         else
         {

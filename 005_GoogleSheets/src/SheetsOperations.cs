@@ -48,7 +48,7 @@ namespace GoogleSheets {
 		}
 
 		public override void FlushRows(Item row) {
-			U.Add(row);
+			Records.Add(row);
 		}
 	}
 

@@ -24,7 +24,7 @@ namespace GoogleSheets {
 		protected internal string M;
 		protected internal string RepeatElement = "/";
 		protected internal string HttpMethod = "get";
-		protected internal ExpressionList<Item> U = new ExpressionList<Item>();
+		protected internal ExpressionList<Item> Records = new ExpressionList<Item>();
 		protected internal RequestSettings Settings;
 
 		public void Execute(IRequestContext context) {
