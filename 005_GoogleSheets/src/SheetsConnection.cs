@@ -167,8 +167,8 @@ namespace GoogleSheets
 
       if (!skipStatement)
       {
-        dbg = SqlApiHelpers.GetColumnSet(Context, l.GetStatement().GetTableName());
-        InputItem.AddEntry("transform:colcount", dbg.A() + "");
+        TableColumns = SqlApiHelpers.GetColumnSet(Context, l.GetStatement().GetTableName());
+        InputItem.AddEntry("transform:colcount", TableColumns.A() + "");
         this.ValidateColumns();
       }
 
@@ -184,9 +184,9 @@ namespace GoogleSheets
 
       // The header index is read from the Id column's extra info; when that value is missing or
       // does not parse, it falls back to 0.
-      if (!dbg.y())
+      if (!TableColumns.y())
       {
-        HeaderIndex = ErrorContext.ToInt(SqlApiHelpers.FindColumnInfo("Id", dbg).GetExtraInfo("other:headerindex"), 0);
+        HeaderIndex = ErrorContext.ToInt(SqlApiHelpers.FindColumnInfo("Id", TableColumns).GetExtraInfo("other:headerindex"), 0);
       }
     }
 
@@ -240,7 +240,7 @@ namespace GoogleSheets
 
           foreach (string key in keys)
           {
-            filters.R(key.ToLower(), new FilterEntry(key, row.GetEntry(key), EvdeFen.Sql.ComparisonType.EQUAL, dbg.R(key)));
+            filters.R(key.ToLower(), new FilterEntry(key, row.GetEntry(key), EvdeFen.Sql.ComparisonType.EQUAL, TableColumns.R(key)));
           }
         }
       }
@@ -310,7 +310,7 @@ namespace GoogleSheets
       foreach (EvdeFen.Sql.SqlColumn column in l.GetStatement().GetColumns())
       {
         string columnName = column.GetColumnName();
-        bool known = dbg.C(columnName, column.GetAlias()) || (column is SqlWildcardColumn);
+        bool known = TableColumns.C(columnName, column.GetAlias()) || (column is SqlWildcardColumn);
 
         if (!known)
         {
@@ -329,13 +329,13 @@ namespace GoogleSheets
           // that GetColumnOrdinal reads back.
           extraInfo.p("ordinal", "" + ((A1Range.ToColumnNumber(columnName) + 1)));
 
-          dbg.B(new EvdeFen.Sql.ColumnInfo(new EvdeFen.Sql.ColumnInfo(columnName, 16, 255), extraInfo));
+          TableColumns.B(new EvdeFen.Sql.ColumnInfo(new EvdeFen.Sql.ColumnInfo(columnName, 16, 255), extraInfo));
         }
       }
 
       base.d.SetStatement(l.GetStatement());
       base.d.SetKind(l.GetStatementType());
-      base.d.SetSchema(dbg); //Set the metadata object on it (Required).
+      base.d.SetSchema(TableColumns); //Set the metadata object on it (Required).
 
       bool updateSelect = (l.GetStatementType() == EvdeFen.Sql.StatementType.UPDATE) && l.GetUpdate().GetSelect() != null;
       bool deleteSelect = (l.GetStatementType() == EvdeFen.Sql.StatementType.DELETE) && l.GetDelete().GetSelect() != null;
@@ -505,7 +505,7 @@ namespace GoogleSheets
     /// </summary>
     public int GetColumnOrdinal(string columnName)
     {
-      EvdeFen.Sql.ColumnInfo column = dbg.R(columnName);
+      EvdeFen.Sql.ColumnInfo column = TableColumns.R(columnName);
       // The stored ordinal is 1-based, so ordinal 3 becomes index 2. Without a stored value, the
       // schema position plus 1, minus 1, gives the schema position itself.
       int ordinal = ErrorContext.ToInt(column.GetExtraInfo("other:ordinal"), column.GetOrdinal() + 1) - 1;

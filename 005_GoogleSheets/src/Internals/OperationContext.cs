@@ -15,7 +15,7 @@ namespace GoogleSheets {
 		protected internal IRequestContext Context;
 		protected internal ConnectionHandle u;
 		protected internal Item InputItem;
-		protected internal ColumnSet dbg = new ColumnSet();
+		protected internal ColumnSet TableColumns = new ColumnSet();
 		protected internal string Url;
 		protected internal SheetsConnectorSetup Setup;
 		protected internal IApiMethod ResponseStep;
