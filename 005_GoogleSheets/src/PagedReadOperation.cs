@@ -66,8 +66,8 @@ namespace GoogleSheets {
 			BuildRequest();
 			// Columns with aggregate or delimited paths get extra extraction mappings before the
 			// request is sent.
-			for(int index=0;index<TableColumns.A();index+=1) {
-				EvdeFen.Sql.ColumnInfo column=TableColumns.W(index);
+			for(int index=0;index<TableColumns.Count();index+=1) {
+				EvdeFen.Sql.ColumnInfo column=TableColumns.GetColumn(index);
 				if(!ErrorContext.fY(column.GetExtraInfo("other:aggregate"))) {
 					string aggregatePath=RepeatElement+column.GetExtraInfo("other:aggregate");
 					base.Settings.AddAggregatePath(column.GetColumnName(),aggregatePath);

@@ -168,7 +168,7 @@ namespace GoogleSheets
       if (!skipStatement)
       {
         TableColumns = SqlApiHelpers.GetColumnSet(Context, l.GetStatement().GetTableName());
-        InputItem.AddEntry("transform:colcount", TableColumns.A() + "");
+        InputItem.AddEntry("transform:colcount", TableColumns.Count() + "");
         this.ValidateColumns();
       }
 
@@ -329,7 +329,7 @@ namespace GoogleSheets
           // that GetColumnOrdinal reads back.
           extraInfo.p("ordinal", "" + ((A1Range.ToColumnNumber(columnName) + 1)));
 
-          TableColumns.B(new EvdeFen.Sql.ColumnInfo(new EvdeFen.Sql.ColumnInfo(columnName, 16, 255), extraInfo));
+          TableColumns.Add(new EvdeFen.Sql.ColumnInfo(new EvdeFen.Sql.ColumnInfo(columnName, 16, 255), extraInfo));
         }
       }
 

@@ -1084,9 +1084,9 @@ namespace GoogleSheets
 							SqlColumn current = enumerator.Current;
 							flag2 = false;
 							int num = 0;
-							while (num < columns.A())
+							while (num < columns.Count())
 							{
-								flag = ErrorContext.EqualsIC(columns.W(num).GetColumnName(), current.GetColumnName());
+								flag = ErrorContext.EqualsIC(columns.GetColumn(num).GetColumnName(), current.GetColumnName());
 								if (flag)
 								{
 									flag2 = true;

@@ -155,15 +155,12 @@ namespace GoogleSheets {
 			if (infos != null) columns.AddRange(infos);
 		}
 
-		public int A() { return columns.Count; }
 		public int Count() { return columns.Count; }
 		public bool y() { return columns.Count == 0; }
-		public ColumnInfo W(int index) { return columns[index]; }
 		public ColumnInfo GetColumn(int index) { return columns[index]; }
 		public string GetColumnName(int index) { return columns[index].GetColumnName(); }
 		/// <summary>The table name of the column at a place.</summary>
 		public string n(int index) { return columns.Count > index ? columns[index].GetTableName() : null; }
-		public void B(ColumnInfo column) { columns.Add(column); }
 		public void Add(ColumnInfo column) { columns.Add(column); }
 		public ColumnInfo[] R() { return columns.ToArray(); }
 		public ColumnInfo[] ToArray() { return columns.ToArray(); }
