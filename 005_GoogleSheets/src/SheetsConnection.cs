@@ -184,7 +184,7 @@ namespace GoogleSheets
 
       // The header index is read from the Id column's extra info; when that value is missing or
       // does not parse, it falls back to 0.
-      if (!TableColumns.y())
+      if (!TableColumns.IsEmpty())
       {
         HeaderIndex = ErrorContext.ToInt(SqlApiHelpers.FindColumnInfo("Id", TableColumns).GetExtraInfo("other:headerindex"), 0);
       }
@@ -310,7 +310,7 @@ namespace GoogleSheets
       foreach (EvdeFen.Sql.SqlColumn column in l.GetStatement().GetColumns())
       {
         string columnName = column.GetColumnName();
-        bool known = TableColumns.C(columnName, column.GetAlias()) || (column is SqlWildcardColumn);
+        bool known = TableColumns.Contains(columnName, column.GetAlias()) || (column is SqlWildcardColumn);
 
         if (!known)
         {

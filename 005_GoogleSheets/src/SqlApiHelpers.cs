@@ -1331,7 +1331,7 @@ namespace GoogleSheets
 			{
 				// A null or empty column set gives null, meaning the column is unknown. A lookup
 				// failure throws with the column name and the first table name.
-				bool flag = columns != null && !columns.y();
+				bool flag = columns != null && !columns.IsEmpty();
 				if (flag)
 				{
 					columnInfo = columns.R(columnName);

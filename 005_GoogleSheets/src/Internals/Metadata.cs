@@ -156,7 +156,7 @@ namespace GoogleSheets {
 		}
 
 		public int Count() { return columns.Count; }
-		public bool y() { return columns.Count == 0; }
+		public bool IsEmpty() { return columns.Count == 0; }
 		public ColumnInfo GetColumn(int index) { return columns[index]; }
 		public string GetColumnName(int index) { return columns[index].GetColumnName(); }
 		/// <summary>The table name of the column at a place.</summary>
@@ -173,7 +173,7 @@ namespace GoogleSheets {
 			return -1;
 		}
 
-		public bool C(string name, string alias) { return IndexOf(name, alias) >= 0; }
+		public bool Contains(string name, string alias) { return IndexOf(name, alias) >= 0; }
 
 		/// <summary>The column with a name; an unknown name fails.</summary>
 		public ColumnInfo R(string name) {
