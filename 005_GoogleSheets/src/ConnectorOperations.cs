@@ -132,7 +132,7 @@ namespace GoogleSheets {
             if (this.colorColumns.B() == 0)
             {
             	this.Url += "/values/";
-	    	    this.d.B();
+	    	    this.d.BuildFiltersOnce();
 				this.RepeatElement = "/json/values";
             }
             else
@@ -247,8 +247,8 @@ namespace GoogleSheets {
 	}
 	internal class UpdateOperation : PatchOperation, IApiMethod, IDescribed {
 		public override void BuildRows() {
-			this.d.B();
-			this.HandleRows(ConnectionHelpers.BuildRowParams(l, "id", this.d.j().m("id").q()));
+			this.d.BuildFiltersOnce();
+			this.HandleRows(ConnectionHelpers.BuildRowParams(l, "id", this.d.GetConditions().m("id").q()));
 		}
 
 		/// <summary>

@@ -11,11 +11,11 @@ namespace GoogleSheets {
 		private readonly ExpressionList<Item> rowsToSend = new ExpressionList<Item>();
 
 		public override void BuildRows() {
-			this.d.B();
+			this.d.BuildFiltersOnce();
 			Item row = new Item();
-			KeyEnumerator keys = this.d.j().n();
+			KeyEnumerator keys = this.d.GetConditions().n();
 			while (keys.HasMoreElements()) {
-				FilterEntry entry = this.d.j().m((string)keys.NextElement());
+				FilterEntry entry = this.d.GetConditions().m((string)keys.NextElement());
 				row.AddEntry(entry.GetKey(), entry.GetValue());
 			}
 			this.HandleRows(new Item[] { row });
@@ -58,10 +58,10 @@ namespace GoogleSheets {
 	/// </summary>
 	internal class DeleteRowsOperation : SheetsDeleteCommand {
 		public override void DeleteAllRows() {
-			this.d.B();
-			if (!this.d.j().ContainsKey("id"))
+			this.d.BuildFiltersOnce();
+			if (!this.d.GetConditions().ContainsKey("id"))
 				throw new ApiException("400", "A DELETE must name the Id of the row to delete.");
-			BuildDelete(new string[] { this.d.j().m("id").q() });
+			BuildDelete(new string[] { this.d.GetConditions().m("id").q() });
 			ReportSingleRow = true;
 		}
 

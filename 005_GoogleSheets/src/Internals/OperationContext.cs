@@ -108,15 +108,13 @@ namespace GoogleSheets {
 	}
 
 	/// <summary>
-	/// The filter builder of the operations: B builds the statement's filters once (the Id filter
-	/// among them), j gives them by lower-case column name; the Id filter becomes the range read.
+	/// The filter builder of the operations: BuildFiltersOnce builds the statement's filters once (the Id filter
+	/// among them), GetConditions gives them by lower-case column name; the Id filter becomes the range read.
 	/// </summary>
 	internal class IdColumnFilter : SheetsQueryBuilder {
-		public void B() {
+		public void BuildFiltersOnce() {
 			if (Conditions.B() == 0) BuildStatement();
 		}
-
-		public KeyIndexMap<string, FilterEntry> j() { return GetConditions(); }
 
 		/// <summary>The Sheets requests take no query text: the filters narrow the range instead.</summary>
 		public override string GetQueryText() { return ""; }
