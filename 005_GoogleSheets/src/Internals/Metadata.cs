@@ -143,9 +143,9 @@ namespace GoogleSheets {
 	}
 
 	/// <summary>
-	/// The column set of a table (SqlApiHelpers.GetColumnSet, the operations' dbg, the metadata's
-	/// sys_* tables): the columns in order, found by place (W, GetColumn), by name (R, which fails
-	/// for an unknown name, IndexOf, C), added to (B, Add), counted (A, Count), tested for none (y),
+	/// The column set of a table (SqlApiHelpers.GetColumnSet, the operations' TableColumns, the metadata's
+	/// sys_* tables): the columns in order, found by place (GetColumn), by name (R, which fails
+	/// for an unknown name, IndexOf, Contains), added to (Add), counted (Count), tested for none (IsEmpty),
 	/// narrowed to the columns whose SchemaName, TableName or ColumnName fits a pattern (ApplyFilter).
 	/// </summary>
 	internal class ColumnSet : ColumnSetFilter {
