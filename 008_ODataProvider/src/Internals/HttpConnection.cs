@@ -167,7 +167,7 @@ namespace ODataProvider
 		/// <summary>The file of recorded requests the handler replays in place of the server.</summary>
 		public string Mn() { return Get("httptestfile"); }
 		public bool Mh() { return GetBool("httptestfilekeeplines"); }
-		/// <summary>The recording of requests into a test file; no setting of the first commit starts one.</summary>
+		/// <summary>The recording of requests into a test file; no setting starts one.</summary>
 		public RequestRecording Mz() { return null; }
 
 		public string h() { return Get("charset"); }

@@ -108,7 +108,7 @@ namespace ODataProvider
 
 	/// <summary>
 	/// A page provider that pages by offset: the query hands it the page size, whether one page
-	/// is all, and the next offset token ("cdataoffset=N"). None stands in the first commit, so
+	/// is all, and the next offset token ("cdataoffset=N"). None is part of this provider, so
 	/// nothing is one and a continuation token of one cannot be read.
 	/// </summary>
 	internal abstract class ITokenReceiver : ILinkSink

@@ -131,7 +131,7 @@ namespace ODataProvider
 
 	/// <summary>
 	/// Runs a request script of the operations and keeps its result item or its error. The script
-	/// runtime is not in the first commit, so every request ends in an error that says so.
+	/// runtime is not part of this provider, so every request ends in an error that says so.
 	/// </summary>
 	internal sealed class QueryRunner
 	{

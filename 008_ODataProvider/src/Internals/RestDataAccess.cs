@@ -164,8 +164,8 @@ namespace ODataProvider
 		}
 
 		/// <summary>
-		/// sharepointrestadoExecuteOperation, as the first commit's map (OperationDispatcher, which
-		/// stays out) runs it: the inputs with the connection's settings and SSO cookie, to the
+		/// sharepointrestadoExecuteOperation, as the operation map (OperationDispatcher, which
+		/// is not built) runs it: the inputs with the connection's settings and SSO cookie, to the
 		/// operation of the operationname. The OAuth procedures run the Azure AD sign-in with the
 		/// product's embedded client credentials (UrlOAuthRequestOperation, UrlOAuthSessionOperation on
 		/// AzureADOAuth), which are hidden data: they are named here but not run.

@@ -629,7 +629,7 @@ namespace ODataProvider
 			else if (view[0] == "Groups") new ListGroupsActivity().Execute(args);
 			else if (view[0] == "Permissions")
 			{
-				// With an ItemID the script lists the item's members (sharepointadoListMembers), which is not in the first commit.
+				// With an ItemID the script lists the item's members (sharepointadoListMembers), which this provider does not have.
 				if (!StringHelper.GD(input.Dk("ItemID"))) throw ErrorFactory2.Create("ExecutionException", "The members of an item (Permissions with an ItemID) are not listed in this build.");
 				new ObjectPermissionsActivity().Execute(args);
 			}

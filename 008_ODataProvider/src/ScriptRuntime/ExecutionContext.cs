@@ -1,4 +1,4 @@
-// Stands in for the script runtime, which isn't in the first commit: the context one operation
+// Stands in for the script runtime, which isn't part of this provider: the context one operation
 // runs in (its inputs, the item it fills, where its pushed items go, the values it shares with
 // the operations it calls). Operations are run for real; script text is never interpreted.
 using System;

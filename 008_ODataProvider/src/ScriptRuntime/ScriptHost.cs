@@ -1,4 +1,4 @@
-// Stands in for the script runtime, which isn't in the first commit: the host that runs the
+// Stands in for the script runtime, which isn't part of this provider: the host that runs the
 // event scripts the event publisher queues. It holds its context and makes the arguments an
 // event runs with; running an event's script (script text) is refused, as no interpreter is here.
 using System;
