@@ -120,8 +120,8 @@ namespace ODataProvider
 		/// <summary>The item of the inputs (Qt).</summary>
 		public static BuilderState GetValues(this CommandArguments arguments) { return arguments.Qt(); }
 
-		/// <summary>Pushes the output item as a row (Qy).</summary>
-		public static void Flush(this CommandArguments arguments) { arguments.Qy(); }
+		/// <summary>Pushes the output item as a row.</summary>
+		public static void Flush(this CommandArguments arguments) { arguments.PushResult(); }
 
 		/// <summary>Sets the status and its message on the output item.</summary>
 		public static void SetStatus(this CommandArguments arguments, string status, string message)

@@ -289,7 +289,7 @@ namespace ODataProvider
 		public void put(string name, string value) { this.LD(name, value); }
 		public int GetFieldCount(string name) { return this.DE(name); }
 		public string GetField(string name, int index) { return this.LQ(name, index); }
-		public void cloneandexpire() { this.Qy(); }
+		public void cloneandexpire() { this.PushResult(); }
 
 		/// <summary>The input object under the name (the connection an operation runs on ...), or null.</summary>
 		public object DD(string name) { return this.GetContextProperty(name); }
@@ -310,7 +310,7 @@ namespace ODataProvider
 		public void Lv(string text, object details)
 		{
 			this.message = text;
-			this.Qy();
+			this.PushResult();
 		}
 
 		/// <summary>The message the operation reported last.</summary>
@@ -327,9 +327,6 @@ namespace ODataProvider
 
 		/// <summary>The output item the operation fills.</summary>
 		public BuilderState Qk() { return this.GetWorkItem(); }
-
-		/// <summary>Pushes the output item as a row of the result; the next output item starts empty.</summary>
-		public void Qy() { this.PushResult(); }
 
 		public virtual string GetVariable(string name)
 		{

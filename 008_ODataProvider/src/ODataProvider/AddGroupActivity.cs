@@ -47,7 +47,7 @@ args.LD("ownerlogin",batch.c(0));
 // Reverses the 0 or 1 mapping made above, so the output reads "User" or "Group".
 if(batch.i(0)==0)args.LD("ownertype","User");
 else args.LD("ownertype","Group");
-args.Qy();
+args.PushResult();
 SharePointConnectionBuilder.LogDiagnosticsPrefixed(args,batch);
 }
 public string GetDescription() {

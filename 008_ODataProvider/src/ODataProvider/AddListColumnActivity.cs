@@ -40,7 +40,7 @@ writer.G(row,required);
 writer.nE(row,0);
 writer.Gs(listName);
 args.LD("Result","Success");
-args.Qy();
+args.PushResult();
 }
 public string GetDescription() {
 string info=

@@ -76,10 +76,10 @@ throw new ClientException(ex);
 SharePointConnectionBuilder.LogDiagnostics(args,writer);
 if(!StringHelper.GD(args.DL("itemcount"))) {
 args.LD("soapresponse",writer.Pe("SOAPResponse"));
-args.Qy();
+args.PushResult();
 }else {
 args.LD("@affectedrows","1");
-args.Qy();
+args.PushResult();
 // Single mode returns the ID the server assigned to the new item through the ows_ID field of row
 // 0.
 args.LD("id",writer.G(0, "ows_ID"));

@@ -51,7 +51,7 @@ namespace ODataProvider{
 					this.context.LD("url", text5 + stateEnumeratorEnclosure.GetStringJq());
 					this.context.LD("success", "True");
 					this.context.LD("result", "True");
-					this.context.Qy();
+					this.context.PushResult();
 					return;
 				}
 

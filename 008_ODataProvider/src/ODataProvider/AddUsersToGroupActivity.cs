@@ -40,7 +40,7 @@ args.LD("email",batch.pH(0)??"");
 args.LD("notes",batch.pt(0)??"");
 args.LD("group",args.DL("group")??"");
 args.LD("Result","True");
-args.Qy();
+args.PushResult();
 SharePointConnectionBuilder.LogDiagnosticsPrefixed(args,batch);
 }
 public string GetDescription() {

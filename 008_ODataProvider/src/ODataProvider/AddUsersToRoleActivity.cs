@@ -39,7 +39,7 @@ args.LD("email",this.batch.pH(0)??"");
 args.LD("notes",this.batch.pt(0)??"");
 args.LD("role",args.DL("role")??"");
 args.LD("Result","True");
-args.Qy();
+args.PushResult();
 SharePointConnectionBuilder.LogDiagnosticsPrefixed(args,batch);
 }
 public string GetDescription() {

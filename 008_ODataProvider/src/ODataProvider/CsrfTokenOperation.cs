@@ -73,7 +73,7 @@ internal class CsrfTokenOperation : ODataRequestBuilder, ConnectionCommandBase, 
       args.LD("success", "False");
     }
 
-    args.Qy();
+    args.PushResult();
   }
 
   public string GetDescription() {

@@ -39,7 +39,7 @@ internal class EntityNavigationOperation : ODataRequestBuilder, ConnectionComman
   }
 
   public void Finish(BuilderState state) {
-    Context.Qy();
+    Context.PushResult();
   }
   protected internal bool IncludeMetadata = false;
 }

@@ -18,7 +18,7 @@ namespace ODataProvider{
 			byte[] data = executor.ExecuteRawRequest(a, remoteUrl, "GET");
 			SaveFile(request, data);
 			a.LD("Result", "Success");
-			a.Qy();
+			a.PushResult();
 		}
 
 		private void SaveFile(CommandArguments a, byte[] b)

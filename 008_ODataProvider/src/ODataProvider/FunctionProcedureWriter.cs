@@ -531,7 +531,7 @@ namespace ODataProvider
             }
             else
             {
-                args.Qy();
+                args.PushResult();
             }
         }
 

@@ -94,7 +94,7 @@ namespace ODataProvider
                     args.LD("OAuthParam:" + name, (string)oauth.GetParameters().r(name));
                 }
             }
-            args.Qy();
+            args.PushResult();
         }
 
         private static Boolean HasHttpContext()

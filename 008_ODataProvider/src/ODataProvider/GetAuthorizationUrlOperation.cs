@@ -70,7 +70,7 @@ namespace ODataProvider
                     args.LD("OAuthParam:" + key, (String)oauth.GetParameters().r(key));
                 }
             }
-            args.Qy();
+            args.PushResult();
         }
 
     }

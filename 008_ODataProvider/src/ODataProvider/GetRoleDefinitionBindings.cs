@@ -73,7 +73,7 @@ internal class GetRoleDefinitionBindings : ConnectionCommandBase,IParseListener 
   } // GetDescription
 
   /// <summary>
-  /// Called once per parsed entry. Each entry becomes exactly one output row, finished by Qy after
+  /// Called once per parsed entry. Each entry becomes exactly one output row, finished by PushResult after
   /// all properties are copied.
   /// </summary>
   void IParseListener.tH(ParsedEntry entry) { ProcessRecord(entry); }
@@ -109,7 +109,7 @@ internal class GetRoleDefinitionBindings : ConnectionCommandBase,IParseListener 
     }
     // The type is always written, even when none of the recognised properties were present.
     context.LD("type", entry.type);
-    context.Qy();
+    context.PushResult();
   } // ProcessRecord
 } // GetRoleDefinitionBindings
 } // ODataProvider

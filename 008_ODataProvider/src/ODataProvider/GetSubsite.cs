@@ -72,7 +72,7 @@ internal class GetSubsite : ConnectionCommandBase,IJsonBulkWriter {
     try {
       this.context.LD("Title",title);
       this.context.LD("Url",url);
-      this.context.Qy();
+      this.context.PushResult();
     } catch (CompileException e) {
       this.pendingError = e;
     }

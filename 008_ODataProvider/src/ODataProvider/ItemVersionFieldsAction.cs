@@ -105,7 +105,7 @@ namespace ODataProvider
             {
                 args.Qk().DB(true);
                 args.Qk().DR(rows[i]);
-                args.Qy();
+                args.PushResult();
             }
         }
 

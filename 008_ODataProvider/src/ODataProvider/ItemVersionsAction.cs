@@ -99,7 +99,7 @@ namespace ODataProvider
             }
             this.context.Qk().Dz(row);
 
-            this.context.Qy();
+            this.context.PushResult();
         }
 
         /// <summary>

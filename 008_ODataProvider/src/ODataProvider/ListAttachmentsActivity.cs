@@ -46,7 +46,7 @@ namespace ODataProvider
 			for(int i = 0; i < mResults.F(); ++i)
 			{
 				rsbevent.LD("url", (String)mResults.vJ(i));
-				rsbevent.Qy();
+				rsbevent.PushResult();
 			}
 		}
 

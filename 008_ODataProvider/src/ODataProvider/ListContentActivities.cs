@@ -292,8 +292,8 @@ internal class ListFieldsActivity : ConnectionCommandBase, IParseListener {
 					this.context.LD("type", String.Concat(typeName, "(", FieldTypeNames.GetFieldTypeName(StringHelper.ToInt(outputType, 2)), ")"));
 				}
 			}
-			// Qy runs once per field entry, after all of its properties have been handled.
-			this.context.Qy();
+			// PushResult runs once per field entry, after all of its properties have been handled.
+			this.context.PushResult();
 		}
 	}
 
@@ -370,7 +370,7 @@ internal class ListPermissionsActivity : ConnectionCommandBase, IParseListener {
 					}
 				}
 			}
-			this.context.Qy();
+			this.context.PushResult();
 		}
 	}
 

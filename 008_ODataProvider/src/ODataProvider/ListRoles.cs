@@ -70,7 +70,7 @@ internal class ListRoles : ConnectionCommandBase, IDirectoryListener {
     context.LD("name",role.name);
     context.LD("roletype",role.roleType);
     context.LD("permissions",""+role.permissions);
-    context.Qy();
+    context.PushResult();
   } // WriteRole
 
   public void IL(int code,string message) {

@@ -82,7 +82,7 @@ internal class ListTemplates : ConnectionCommandBase,IJsonBulkWriter {
     }
     context.LD("template",template.name);
     context.LD("description",template.description);
-    // The row is finished with Lv, keyed by the template name, rather than with Qy.
+    // The row is finished with Lv, keyed by the template name, rather than with PushResult.
     context.Lv(template.name,template.description);
   } // WriteTemplate
 

@@ -72,7 +72,7 @@ internal class ListUsers : ConnectionCommandBase, IDirectoryListener {
     context.LD("securityid",user.securityId);
     context.LD("isindomaingroup",""+user.isDomainGroup);
     context.LD("issiteadmin",""+user.isSiteAdmin);
-    context.Qy();
+    context.PushResult();
   } // WriteUser
 
   public void IL(int code,string message) {

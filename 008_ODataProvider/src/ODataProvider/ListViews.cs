@@ -46,7 +46,7 @@ internal class ListViews : ConnectionCommandBase,ListViewSink {
         args.LD("isdefault",""+view.W());
         args.LD("query",view.m());
         args.LD("type",view.q());
-        args.Qy();
+        args.PushResult();
       }
     } catch (Exception e) {
       SharePointConnectionBuilder.LogDiagnosticsByWithException(args,options,e);

@@ -21,7 +21,7 @@ namespace ODataProvider
 				{
 					args.LD("name", cols[i].GetExtraInfo("other:internalcolumnname"));
 					args.LD("associatedtable", cols[i].GetExtraInfo("other:navgationreftable"));
-					args.Qy();
+					args.PushResult();
 				}
 			}
 		}

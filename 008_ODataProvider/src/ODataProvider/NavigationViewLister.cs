@@ -55,7 +55,7 @@ namespace ODataProvider {
             Context.LD("other:TableHref", ServiceUrl + entity.Name + "/" + relation.SortName);
             Context.LD("other:TableKind", relation.IsSelected ? "navigation_set" : "navigation_single");
             Context.LD("other:IsResourceURL", "false");
-            Context.Qy();
+            Context.PushResult();
           }
         }
       }

@@ -32,7 +32,7 @@ namespace ODataProvider
             args.LD("ExpiresIn", (string)oauth.GetParameters().r("expires_in"));
 
             // The token outputs are emitted as a single row.
-            args.Qy();
+            args.PushResult();
         }
 
         public string GetDefinition()

@@ -494,7 +494,7 @@ namespace ODataProvider{
 			return descriptor;
 		}
 		public void ResetState(BuilderState state) {
-			Context.Qy();
+			Context.PushResult();
 		}
 	}
 }

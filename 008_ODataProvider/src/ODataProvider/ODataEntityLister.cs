@@ -93,7 +93,7 @@ namespace ODataProvider {
         }
 
         seenNames.Add(name);
-        Context.Qy();
+        Context.PushResult();
       }
 
       // Service URL and table feed data are stored on the connection from every row, whether or

@@ -545,7 +545,7 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 		Context.LD("other:parententityset",column.ParentEntitySet);
 		if(!StringHelper.GD(column.Remarks))
 		Context.LD("other:navproperty",column.Remarks);
-		Context.Qy();
+		Context.PushResult();
 	}
 	private string GetDescription(string description) {
 		// Descriptions default to null unless NullDescriptions is turned off.

@@ -623,7 +623,7 @@ namespace ODataProvider {
 					this.Context.LD("rows@next", count + "|" + nextLink);
 				}
 			}
-			this.Context.Qy();
+			this.Context.PushResult();
 		}
 		
 		private void ConvertDateTimeFields(BuilderState row, ValueList<string> columns)
@@ -1421,7 +1421,7 @@ namespace ODataProvider {
 			if ( !flag )
 			{
 				this.Context.LD("@affectedrows", "1");
-				this.Context.Qy();
+				this.Context.PushResult();
 				this.WriteResponseMetadata(results[0], true, new StringDictionary<string, string>(), "", "", 1, false, 0, extras, new ValueList<string>());
 			}
 		}

@@ -178,11 +178,11 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
       if (jsonPagingHandler.Position == 0) {
         if (!StringHelper.GD(jsonPagingHandler.NextPageLink)) {
           base.Context.LD("meta:keeppaging", jsonPagingHandler.NextPageLink);
-          base.Context.Qy();
+          base.Context.PushResult();
         } else {
           if (jsonPagingHandler.IsPageEnd() && !StringHelper.GD(base.Context.DL("top"))) {
             base.Context.LD("meta:keeppaging", "cdataoffset");
-            base.Context.Qy();
+            base.Context.PushResult();
           }
         }
       }
@@ -195,7 +195,7 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
       // Paging is only carried on here when no entries were saved from this page.
       if (atomReader.SavedCount == 0 && !StringHelper.GD(atomReader.NextLink)) {
         base.Context.LD("meta:keeppaging", atomReader.NextLink);
-        base.Context.Qy();
+        base.Context.PushResult();
       }
     }
   }
@@ -538,7 +538,7 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
       args.Qk().UH("odata:header_name", "cookies", index);
       args.Qk().UH("odata:header_value", cookieText.ToString(), index);
     }
-    args.Qy();
+    args.PushResult();
   }
 
   public void OnCollection(ValueList<BuilderState> items) {

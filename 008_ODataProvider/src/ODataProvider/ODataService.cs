@@ -148,7 +148,7 @@ namespace ODataProvider {
 				Context.Qk().DB(true);
 				Context.Qk().AI("count", StringHelper.jP(b, skipCount, b.Length - skipCount));
 				//Build the response columns.			
-				Context.Qy();
+				Context.PushResult();
 				return;
 			}
 		}
@@ -288,7 +288,7 @@ namespace ODataProvider {
 			// A service-document row is emitted only when the reader buffered some feed text.
 			if (rlog.GetBuffer().Length > 0) {
 				Context.LD("_odatatablefeeddata", rlog.GetBuffer());
-				Context.Qy();
+				Context.PushResult();
 			}
 		}
 
@@ -374,7 +374,7 @@ namespace ODataProvider {
 				if (bot.GetResponseHeaders().ContainsKey("odata-entityid")) {
 					Context.LD("id", (string)bot.GetResponseHeaders().r("odata-entityid"));
 				}
-				Context.Qy();
+				Context.PushResult();
 			}
 		}
 		
@@ -476,7 +476,7 @@ namespace ODataProvider {
 			//Else send the message to print the response columns.
 			Context.LD("success", "true");
 			Context.LD("id", Context.DL("id"));
-			Context.Qy();
+			Context.PushResult();
 		}
 		
 		/// <param name="httpmethod"></param>
@@ -616,7 +616,7 @@ namespace ODataProvider {
 				// the first error throws and the rest are not processed.
 				if (!StringHelper.GD(cex) && continueOnError) {
 					Context.LD("error_message", cex);
-					Context.Qy();
+					Context.PushResult();
 				} else {
 					if (!StringHelper.GD(cex)) {
 						throw new ClientException(cex);
@@ -625,7 +625,7 @@ namespace ODataProvider {
 					// no content.
 					if (StringHelper.GD(response) || response.Equals("\r\n")) {
 						Context.LD("success", "true");
-						Context.Qy();
+						Context.PushResult();
 					} else {
 						rlog.IsStreaming = true;
 						rlog.ProcessText(response);

@@ -32,7 +32,7 @@ internal class SearchEntityOperation : ODataRequestBuilder, ConnectionCommandBas
   }
 
   public void Finish(BuilderState state) {
-    Context.Qy();
+    Context.PushResult();
   }
 
   private string operationName = "";

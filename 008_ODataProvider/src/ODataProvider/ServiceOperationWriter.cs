@@ -123,7 +123,7 @@ namespace ODataProvider
                             {
                                 Connection.SetConnectionProperty("_DetectedODataVersion", "" + node.Rank);
                             }
-                            Context.Qy();
+                            Context.PushResult();
 
                             writtenProcedures.Add(function.Name);
                         }

@@ -27,7 +27,7 @@ namespace ODataProvider
 			}
 
 			sm.LD("cookies", cookies.ToString());
-			sm.Qy();
+			sm.PushResult();
 		}
 
 		public new string GetResponseBody()

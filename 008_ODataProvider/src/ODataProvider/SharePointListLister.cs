@@ -51,7 +51,7 @@ namespace ODataProvider {
       args.LD("other:entitytypename", entityTypeName);
       args.LD("other:itemcount", itemCount);
       args.LD("other:islist", "true");
-      args.Qy();
+      args.PushResult();
     }
 
     public string Describe() {

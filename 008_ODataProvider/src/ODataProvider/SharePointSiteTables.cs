@@ -21,7 +21,7 @@ namespace ODataProvider {
       args.LD("other:TableHref", href);
       args.LD("other:TableKind", kind);
       args.LD("entity", entity);
-      args.Qy();
+      args.PushResult();
     }
 
     public string Describe() {

@@ -70,7 +70,7 @@ internal class ListGroupsActivity : ConnectionCommandBase, IDirectoryListener {
 			} else {
 				context.LD("ownertype", "Group");
 			}
-			context.Qy();
+			context.PushResult();
 		}
 		public void IL(int code, string message) {
 		}
@@ -384,7 +384,7 @@ internal class ObjectPermissionsActivity : ConnectionCommandBase, IPermissionCal
 					this.context.LD("MemberIsUser", String.Concat(entry.MemberIsUser));
 					this.context.LD("MemberGlobal", String.Concat(entry.MemberGlobal));
 					this.context.LD("RoleName", entry.RoleName);
-					this.context.Qy();
+					this.context.PushResult();
 				}
 			}
 			finally {

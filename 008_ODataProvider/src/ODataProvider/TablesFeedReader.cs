@@ -594,7 +594,7 @@ namespace ODataProvider
          {
             if (exception == null)
             {
-               this.Context.Qy();
+               this.Context.PushResult();
             }
          }
          catch (Exception ex)

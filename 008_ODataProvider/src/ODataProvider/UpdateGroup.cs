@@ -62,7 +62,7 @@ internal class UpdateGroup : ConnectionCommandBase {
     }else {
       args.LD("ownertype","Group");
     }
-    args.Qy();
+    args.PushResult();
     SharePointConnectionBuilder.LogDiagnosticsPrefixed(args,this.batch);
   } // Execute
   public string GetDescription() {

@@ -96,7 +96,7 @@ namespace ODataProvider
 				throw new ClientException(ex);
 			}
 			args.LD("result", "success");
-			args.Qy();
+			args.PushResult();
 		}
 		public string GetDescription()
 		{

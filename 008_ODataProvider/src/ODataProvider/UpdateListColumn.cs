@@ -78,7 +78,7 @@ namespace ODataProvider
 			requestBuilder.nE(0, 2);
 			requestBuilder.Gs(listName);
 			args.LD("Result", "Success");
-			args.Qy();
+			args.PushResult();
 		}
 		public string GetDescription()
 		{

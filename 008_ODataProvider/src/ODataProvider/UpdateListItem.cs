@@ -129,7 +129,7 @@ namespace ODataProvider
 			else
 			{
 				args.LD("soapresponse", request.Pe("SOAPResponse"));
-				args.Qy();
+				args.PushResult();
 			}
 		}
 		public string GetDescription()

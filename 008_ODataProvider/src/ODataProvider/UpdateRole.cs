@@ -50,7 +50,7 @@ namespace ODataProvider
 			args.LD("name", request.pg(0));
 			args.LD("description", request.pD(0));
 			args.LD("permissions", "" + request.pa(0));
-			args.Qy();
+			args.PushResult();
 			// Diagnostics are logged after the outputs are published, so a logging failure cannot
 			// hide the outputs.
 			SharePointConnectionBuilder.LogDiagnosticsPrefixed(args, request);

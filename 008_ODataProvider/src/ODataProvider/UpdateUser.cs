@@ -54,7 +54,7 @@ namespace ODataProvider
 			args.LD("notes", request.pt(0) ?? "");
 			// The group name is echoed from the input, not read from the service.
 			args.LD("groupname", args.DL("groupname") ?? "");
-			args.Qy();
+			args.PushResult();
 			SharePointConnectionBuilder.LogDiagnosticsPrefixed(args, request);
 		}
 		public string GetDescription()

@@ -699,7 +699,7 @@ namespace ODataProvider {
 					item.DR(values);
 				}
 				if (itemSink == null) {
-					itemContext.Qy();
+					itemContext.PushResult();
 				} else {
 					if (!batched) {
 						itemSink.OnEvent(itemContext);

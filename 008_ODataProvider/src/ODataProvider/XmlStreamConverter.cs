@@ -461,7 +461,7 @@ namespace ODataProvider {
 				row.Dz(this.outputBuffer.TakeRow());
 				row.Dp(this.outputBuffer.GetColumns());
 				if (this.itemHandler == null) {
-					this.context.Qy();
+					this.context.PushResult();
 				} else {
 					this.itemHandler.OnEvent(this.context);
 				}
