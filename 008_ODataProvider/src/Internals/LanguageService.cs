@@ -19,7 +19,7 @@ namespace ODataProvider
 		{
 			if (string.Equals(name, "_connection", StringComparison.OrdinalIgnoreCase))
 			{
-				EvdeFen.Sql.IDataConnection connection = args.DD("connection") as EvdeFen.Sql.IDataConnection;
+				EvdeFen.Sql.IDataConnection connection = args.GetContextProperty("connection") as EvdeFen.Sql.IDataConnection;
 				if (connection == null) return null;
 				BuilderState item = new BuilderState();
 				foreach (string property in connection.ListConnectionPropertyNames())
@@ -29,7 +29,7 @@ namespace ODataProvider
 				}
 				return item;
 			}
-			return args.DD(name) as BuilderState;
+			return args.GetContextProperty(name) as BuilderState;
 		}
 	}
 

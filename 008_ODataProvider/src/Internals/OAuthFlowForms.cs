@@ -105,7 +105,7 @@ namespace ODataProvider
 		public static int h(this CamlStringBuilder builder, string text) { return builder.ToString().IndexOf(text, StringComparison.Ordinal); }
 
 		/// <summary>Sets the output value under the name at the index (UH).</summary>
-		public static void Ug(this CommandArguments arguments, string name, string value, int index) { arguments.Qk().UH(name, value, index); }
+		public static void Ug(this CommandArguments arguments, string name, string value, int index) { arguments.GetWorkItem().UH(name, value, index); }
 
 		public static bool HasMoreElements(this KeyEnumerator keys) { return keys.Dn(); }
 
@@ -117,8 +117,8 @@ namespace ODataProvider
 		/// <summary>The (first) input under the name (DL).</summary>
 		public static string GetValue(this CommandArguments arguments, string name) { return arguments.DL(name); }
 
-		/// <summary>The item of the inputs (Qt).</summary>
-		public static BuilderState GetValues(this CommandArguments arguments) { return arguments.Qt(); }
+		/// <summary>The item of the inputs.</summary>
+		public static BuilderState GetValues(this CommandArguments arguments) { return arguments.GetVariables(); }
 
 		/// <summary>Pushes the output item as a row.</summary>
 		public static void Flush(this CommandArguments arguments) { arguments.PushResult(); }

@@ -10,7 +10,7 @@ namespace ODataProvider
 		/// <summary>The table of the connection the arguments run on; null (or, strict, an error) when it has none of the name.</summary>
 		public static TableInfo Y(CommandArguments args, string table, bool strict)
 		{
-			IDataConnection connection = (IDataConnection)args.DD("connection");
+			IDataConnection connection = (IDataConnection)args.GetContextProperty("connection");
 			TableInfo[] tables = connection.GetTables(null, null, table);
 			if (tables != null && tables.Length > 0) return tables[0];
 			TableInfo[] views = connection.GetViews(null, null, table);
@@ -33,7 +33,7 @@ namespace ODataProvider
 		public static ColumnResolver Y(IDataConnection connection, string catalog, string schema, string table) { return new ColumnResolver(connection.GetColumns(catalog, schema, table)); }
 
 		/// <summary>The columns of the table of the connection the arguments run on.</summary>
-		public static ColumnInfo[] W(CommandArguments args, string catalog, string schema, string table) { return ((IDataConnection)args.DD("connection")).GetColumns(catalog, schema, table); }
+		public static ColumnInfo[] W(CommandArguments args, string catalog, string schema, string table) { return ((IDataConnection)args.GetContextProperty("connection")).GetColumns(catalog, schema, table); }
 
 		/// <summary>The columns of the table of the connection the arguments run on, found by name.</summary>
 		public static ColumnResolver B(CommandArguments args, string catalog, string schema, string table) { return new ColumnResolver(W(args, catalog, schema, table)); }

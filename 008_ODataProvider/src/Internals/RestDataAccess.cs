@@ -177,9 +177,9 @@ namespace ODataProvider
 			{
 				throw ErrorFactory2.Create("ExecutionException", "The procedure {0} signs in through Azure AD with the embedded client credentials, which are not decoded in this build.", name);
 			}
-			SharePointConnection2 connection = (SharePointConnection2)args.DD("connection");
-			BuilderState request = args.Qo();
-			StringHelper.jL(args.Qt(), request, false);
+			SharePointConnection2 connection = (SharePointConnection2)args.GetContextProperty("connection");
+			BuilderState request = args.CreateItem();
+			StringHelper.jL(args.GetVariables(), request, false);
 			ConnectionAuthHelper.ApplyConnectionProperties(args, request, connection);
 			SsoAuthenticator.ConfigureSsoCookie(connection, args, request);
 			if (StringHelper.EqualsIgnoreCase(name, "DownloadDocument")) args.LJ(new LibraryDocumentDownloadOperation(), request);

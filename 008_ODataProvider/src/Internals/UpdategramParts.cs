@@ -278,21 +278,12 @@ namespace ODataProvider
 		/// <summary>The (first) input under the name, or null.</summary>
 		public string DL(string name) { return this.GetVariable(name); }
 
-		/// <summary>How many inputs stand under the name.</summary>
-		public int DE(string name) { return this.GetVariableIndex(name); }
-
-		/// <summary>The input under the name at the index, or null.</summary>
-		public string LQ(string name, int index) { return this.GetVariableAt(name, index); }
-
 		// The names the list item listing (ListItemsActivity) calls these by.
 		public string get(string name) { return this.DL(name); }
 		public void put(string name, string value) { this.LD(name, value); }
-		public int GetFieldCount(string name) { return this.DE(name); }
-		public string GetField(string name, int index) { return this.LQ(name, index); }
+		public int GetFieldCount(string name) { return this.GetVariableIndex(name); }
+		public string GetField(string name, int index) { return this.GetVariableAt(name, index); }
 		public void cloneandexpire() { this.PushResult(); }
-
-		/// <summary>The input object under the name (the connection an operation runs on ...), or null.</summary>
-		public object DD(string name) { return this.GetContextProperty(name); }
 
 		/// <summary>The service of that name the operations are handed (file.service: file names from paths), or the object set under it.</summary>
 		public object DQ(string name)
@@ -318,15 +309,6 @@ namespace ODataProvider
 
 		/// <summary>The rows the operation pushed.</summary>
 		public ValueList<BuilderState> GetRows() { return this.rows; }
-
-		/// <summary>The item of the inputs.</summary>
-		public BuilderState Qt() { return this.GetVariables(); }
-
-		/// <summary>A new item.</summary>
-		public BuilderState Qo() { return this.CreateItem(); }
-
-		/// <summary>The output item the operation fills.</summary>
-		public BuilderState Qk() { return this.GetWorkItem(); }
 
 		public virtual string GetVariable(string name)
 		{

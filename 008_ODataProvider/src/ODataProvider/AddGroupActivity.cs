@@ -19,15 +19,15 @@ try{
 int index=0;
 // The count of name entries sets how many groups are built; a description or login list shorter
 // than that just leaves those fields unset for the later groups.
-while(index<args.DE("name")){
+while(index<args.GetVariableIndex("name")){
 batch.Y();
-if(args.DE("name")>index)batch.i(index,args.LQ("name",index));
-if(args.DE("description")>index)batch.s(index,args.LQ("description",index));
-if(args.DE("ownerlogin")>index)batch.O(index,args.LQ("ownerlogin",index));
-if(args.DE("defaultlogin")>index)batch.r(index,args.LQ("defaultlogin",index));
-if(args.DE("ownertype")>index){
+if(args.GetVariableIndex("name")>index)batch.i(index,args.GetVariableAt("name",index));
+if(args.GetVariableIndex("description")>index)batch.s(index,args.GetVariableAt("description",index));
+if(args.GetVariableIndex("ownerlogin")>index)batch.O(index,args.GetVariableAt("ownerlogin",index));
+if(args.GetVariableIndex("defaultlogin")>index)batch.r(index,args.GetVariableAt("defaultlogin",index));
+if(args.GetVariableIndex("ownertype")>index){
 // Only "user" in any letter case maps to 0; every other value, including a typo, is sent as 1.
-if(args.LQ("ownertype",index).ToLower().Equals("user"))batch.u(index,0);
+if(args.GetVariableAt("ownertype",index).ToLower().Equals("user"))batch.u(index,0);
 else batch.u(index,1);
 }
 index++;

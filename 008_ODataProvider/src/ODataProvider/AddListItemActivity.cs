@@ -23,8 +23,8 @@ if(!StringHelper.GD(args.DL("continueonerror")))writer.Pe("ContinueOnError="+arg
 SharePointConnectionBuilder.LogDiagnosticsWithException(args,writer,ex);
 throw new ClientException(ex);
 }
-var nameCount=args.DE("name");
-var valueCount=args.DE("value");
+var nameCount=args.GetVariableIndex("name");
+var valueCount=args.GetVariableIndex("value");
 // Names and values are paired by position, so unequal counts are rejected before anything is sent.
 if(nameCount!=valueCount) {
 throw ErrorMessages.CreateError("SharePoint Exception","Your parameter names and values must contain the same number of entries.",new object[0]);
@@ -38,13 +38,13 @@ int row=0;
 // named after the field, at that row's index, with format# chosen by column.
 while(row<itemCount) {
 writer.V();
-writer.c(row, args.DE("fieldname"));
+writer.c(row, args.GetVariableIndex("fieldname"));
 int field=0;
 while(field<(writer.i(row))) {
 writer.m(row, field);
-var fieldName=args.LQ("fieldname",field);
+var fieldName=args.GetVariableAt("fieldname",field);
 writer.e(row,fieldName);
-var fieldValue=SharePointConnectionBuilder.FormatValue(args.LQ(fieldName,row),args.LQ("format",field));
+var fieldValue=SharePointConnectionBuilder.FormatValue(args.GetVariableAt(fieldName,row),args.GetVariableAt("format",field));
 writer.i(row, fieldValue);
 field=field+1;
 }
@@ -57,9 +57,9 @@ var lastRow=writer.q()-1;
 writer.c(lastRow,valueCount);
 int column=0;
 while(column<valueCount) {
-var columnValue=SharePointConnectionBuilder.FormatValue(args.LQ("value",column),args.LQ("format",column));
+var columnValue=SharePointConnectionBuilder.FormatValue(args.GetVariableAt("value",column),args.GetVariableAt("format",column));
 writer.m(lastRow, column);
-writer.e(lastRow, args.LQ("name",column));
+writer.e(lastRow, args.GetVariableAt("name",column));
 writer.i(lastRow, columnValue);
 column=column+1;
   }

@@ -18,12 +18,12 @@ try{
 int index=0;
 // The number of login names sets how many users are queued; name, email and notes are optional per
 // index.
-while(index<args.DE("loginname")){
+while(index<args.GetVariableIndex("loginname")){
 batch.m();
-if(args.DE("name")>index)batch.Y(index,args.LQ("name",index));
-if(args.DE("loginname")>index)batch.X(index,args.LQ("loginname",index));
-if(args.DE("email")>index)batch.j(index,args.LQ("email",index));
-if(args.DE("notes")>index)batch.m(index,args.LQ("notes",index));
+if(args.GetVariableIndex("name")>index)batch.Y(index,args.GetVariableAt("name",index));
+if(args.GetVariableIndex("loginname")>index)batch.X(index,args.GetVariableAt("loginname",index));
+if(args.GetVariableIndex("email")>index)batch.j(index,args.GetVariableAt("email",index));
+if(args.GetVariableIndex("notes")>index)batch.m(index,args.GetVariableAt("notes",index));
 index++;
 }
 // All users are sent to the group in a single request after the loop.

@@ -17,12 +17,12 @@ this.batch.pv("UsePlatformHTTPClient=true");
 try{
 int index=0;
 // The login name count sets the loop length; other per-user fields may be shorter.
-while(index<args.DE("loginname")){
+while(index<args.GetVariableIndex("loginname")){
 this.batch.m();
-if(args.DE("loginname")>index)this.batch.X(index,args.LQ("loginname",index));
-if(args.DE("name")>index)this.batch.Y(index,args.LQ("name",index));
-if(args.DE("email")>index)this.batch.j(index,args.LQ("email",index));
-if(args.DE("notes")>index)this.batch.m(index,args.LQ("notes",index));
+if(args.GetVariableIndex("loginname")>index)this.batch.X(index,args.GetVariableAt("loginname",index));
+if(args.GetVariableIndex("name")>index)this.batch.Y(index,args.GetVariableAt("name",index));
+if(args.GetVariableIndex("email")>index)this.batch.j(index,args.GetVariableAt("email",index));
+if(args.GetVariableIndex("notes")>index)this.batch.m(index,args.GetVariableAt("notes",index));
 index++;
 }
 // Users queued above are added to the role in one request.

@@ -9,8 +9,8 @@ internal class CsrfTokenOperation : ODataRequestBuilder, ConnectionCommandBase, 
     string url = args.DL("url");
     string tokenHeader = StringHelper.GD(args.DL("tokenheader")) ? "X-CSRF-Token" : args.DL("tokenheader");
    
-     ((ArgumentWrapper) args.Qt()).s(true);
-     SharePointConnection2 connection = (SharePointConnection2) args.DD("connection");
+     ((ArgumentWrapper) args.GetVariables()).s(true);
+     SharePointConnection2 connection = (SharePointConnection2) args.GetContextProperty("connection");
      Initialize(args);
     
     if(StringHelper.GD(url)) {

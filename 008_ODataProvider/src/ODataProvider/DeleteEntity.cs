@@ -18,7 +18,7 @@ namespace ODataProvider {
         /// </summary>
         public void RunDelete(CommandArguments args) {
             this.RequestData.AI("useidurl", this.UseIdUrl.ToString());
-            SqlParser parser = (SqlParser)args.DD("query");
+            SqlParser parser = (SqlParser)args.GetContextProperty("query");
             TableInfo table = ColumnProvider.Y(args, parser.GetStatement().GetTableName(), true);
             // A DELETE with a nested SELECT takes the batch path; a plain DELETE sends a single
             // request.
@@ -203,7 +203,7 @@ namespace ODataProvider {
                     // beyond the rows would have no key values.
                     NameValueStore values = (NameValueStore)keyValuesList.vJ(resultIndex);
                     BuilderState row = results[resultIndex];
-                    BuilderState resultRow = this.Context.Qo();
+                    BuilderState resultRow = this.Context.CreateItem();
                     string errorMessage = row.Dk("error_message");
                     resultRow.AI("ErrorMessage", errorMessage);
                     // A row counts as successful only when its response carries no error message.

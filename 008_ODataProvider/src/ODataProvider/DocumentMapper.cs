@@ -234,7 +234,7 @@ public DocumentMapper(CommandArguments d, string g){
 	MoveTo("//");
 	bool k = DataSource != null;
 	if(k){
-		this.attributeNames = DataSource.Qt().Do("attr#");
+		this.attributeNames = DataSource.GetVariables().Do("attr#");
 	}
 }
 /// <summary>
@@ -442,7 +442,7 @@ public EventQueue ReadRecords(string d){
 				MoveTo((string)k.vJ(n));
 				this.AddAttributeValues(p, "@", false, 0, q);
 			}
-			string[] x = DataSource != null ? DataSource.Qt().Do("rawxml#") : new string[0];
+			string[] x = DataSource != null ? DataSource.GetVariables().Do("rawxml#") : new string[0];
 			for(int v = 0; v < x.Length; v++){
 				this.AddAttributeValues((string)k.vJ(n), DataSource.DL(x[v]), true, v, q);
 			}
@@ -605,9 +605,9 @@ private bool AddAttributeValues(string d, string g, bool k, int n, NameValueStor
 			av = k || DataSource == null;
 			if(!av){
 				ac = this.MapAttributeName(DataSource, ac);
-				av = StringHelper.GD(DataSource.LQ("attrname", n));
+				av = StringHelper.GD(DataSource.GetVariableAt("attrname", n));
 				if(!av){
-					ac = DataSource.LQ("attrname", n);
+					ac = DataSource.GetVariableAt("attrname", n);
 				}
 			}
 			av = !UseDefaultOutput();
@@ -687,7 +687,7 @@ private bool AddAttributeValues(string d, string g, bool k, int n, NameValueStor
 				aq = ar;
 				ap = true;
 			}
-			string @as = DataSource.LQ("attrname", n);
+			string @as = DataSource.GetVariableAt("attrname", n);
 			av = StringHelper.GD(@as);
 			if(!av){
 				aq = @as;
@@ -815,7 +815,7 @@ public string MapAttributeName(CommandArguments d, string g){
 public static NameValueStore LoadNodeTable(CommandArguments d, string[] g){
 	NameValueStore k = new NameValueStore();
 	for(int n = 0; n < g.Length; n++){
-		string[] p = d.Qt().Do(g[n]);
+		string[] p = d.GetVariables().Do(g[n]);
 		for(int q = 0; q < p.Length; q++){
 			string v = p[q];
 			string x = d.DL(v);

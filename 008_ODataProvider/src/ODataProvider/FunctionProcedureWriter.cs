@@ -527,7 +527,7 @@ namespace ODataProvider
 
             if (isFirstBound && isCollection && !parameterName.EndsWith("_table") && !ODataProvider.StringHelper.GD(associatedTable))
             {
-                args.Qk().Dy("*");
+                args.GetWorkItem().Dy("*");
             }
             else
             {

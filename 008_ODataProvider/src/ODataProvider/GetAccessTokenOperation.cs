@@ -16,8 +16,8 @@ namespace ODataProvider
 
         public void Execute(CommandArguments args)
         {
-            BuilderState settings = args.Qo();
-            settings.DR(args.Qt());
+            BuilderState settings = args.CreateItem();
+            settings.DR(args.GetVariables());
             OAuthSettingsCopier.CopySettings(args, settings);
             if (StringHelper.GD(settings.Dk("granttype")))
             {

@@ -15,8 +15,8 @@ namespace ODataProvider
 
         public void Execute(CommandArguments args)
         {
-            BuilderState settings = args.Qo();
-            settings.DR(args.Qt());
+            BuilderState settings = args.CreateItem();
+            settings.DR(args.GetVariables());
             OAuthSettingsCopier.CopySettings(args, settings);
             OAuthFlow.LoadOAuthSettings(settings);
             if (StringHelper.GD(settings.Dk("OAuthAuthorizationUrl")))

@@ -307,12 +307,12 @@ internal sealed class HttpSchema {
 	}
 	internal static HttpRequest GetConnection(CommandArguments args)
 	{
-		BuilderState settings=args.Qt();
+		BuilderState settings=args.GetVariables();
 		if(settings.DM("connectionpoolkey")<=0)
 		{
-		settings=args.Qo();
+		settings=args.CreateItem();
 		settings.AI("connectionpoolkey","HttpOps");
-		settings.DR(args.Qt());
+		settings.DR(args.GetVariables());
 		}
 		HttpRequest connection=new HttpRequest(settings);
 		return connection;
@@ -396,10 +396,10 @@ internal class HttpPostCommand:CertificateFilter, ConnectionCommandBase {
 		CamlStringBuilder body=new CamlStringBuilder();
 		if(StringHelper.GD(postData))
 		{
-		if(args.DE("paramname")>0)
+		if(args.GetVariableIndex("paramname")>0)
 		{
-		int nameCount=args.DE("paramname");
-		int valueCount=args.DE("paramvalue");
+		int nameCount=args.GetVariableIndex("paramname");
+		int valueCount=args.GetVariableIndex("paramvalue");
 		if(nameCount!=valueCount)
 		{
 		throw new ClientException("Mismatch between the paramname and paramvalue parameters.");
@@ -412,8 +412,8 @@ internal class HttpPostCommand:CertificateFilter, ConnectionCommandBase {
 		int index=0;
 		while(index<nameCount)
 		{
-		string name=args.LQ("paramname",index);
-		string value=args.LQ("paramvalue",index);
+		string name=args.GetVariableAt("paramname",index);
+		string value=args.GetVariableAt("paramvalue",index);
 		if(formData)
 		{
 		if(value.StartsWith("file:///"))

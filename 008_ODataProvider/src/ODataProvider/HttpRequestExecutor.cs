@@ -47,7 +47,7 @@ namespace ODataProvider{
 			{
 				this.context = a;
 				this.decoder = new TextDecoder("UTF8", (ITextSink)this);
-				HttpRequest cz = new HttpRequest(this.context.Qt());
+				HttpRequest cz = new HttpRequest(this.context.GetVariables());
 				flag = !StringHelper.GD(text);
 				if (flag)
 				{

@@ -13,7 +13,7 @@ namespace ODataProvider {
         }
         public void RunInsert(CommandArguments args) {
             this.RequestData.AI("useidurl", this.UseIdUrl.ToString());
-            SqlParser parser = (SqlParser)args.DD("query");
+            SqlParser parser = (SqlParser)args.GetContextProperty("query");
             bool flag = parser.GetInsert() != null && parser.GetInsert().GetSelect() != null;
             if (!flag) {
                 this.ExecuteInsert(args, this.ColumnMap, new ItemOperation(), this.EntityName, this.ObjectType, "", "insert");
@@ -22,7 +22,7 @@ namespace ODataProvider {
             }
         }
         private void RunBatchInsert(CommandArguments args) {
-            SqlParser parser = (SqlParser)args.DD("query");
+            SqlParser parser = (SqlParser)args.GetContextProperty("query");
             bool flag = !StringHelper.GD(this.Connection.GetConnectionProperty("HTTPTestFile"));
             string batchId = flag ? "guid" : System.Guid.NewGuid().ToString();
             CamlStringBuilder body = new CamlStringBuilder();
@@ -135,7 +135,7 @@ namespace ODataProvider {
             int resultIndex = 0;
             while (resultIndex < results.Length) {
                 BuilderState result = results[resultIndex];
-                BuilderState resultRow = this.Context.Qo();
+                BuilderState resultRow = this.Context.CreateItem();
                 string errorMessage = result.Dk("error_message");
                 resultRow.AI("ErrorMessage", errorMessage);
                 resultRow.AI("Success", StringHelper.GD(errorMessage) ? "True" : "False");

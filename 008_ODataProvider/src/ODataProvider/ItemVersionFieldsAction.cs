@@ -27,7 +27,7 @@ namespace ODataProvider
 
             string listId = args.DL("listid");
             string itemId = args.DL("itemid");
-            int fieldSize = args.DE("fieldName");
+            int fieldSize = args.GetVariableIndex("fieldName");
             // With no fields requested, nothing is fetched and no rows are produced.
             if (fieldSize <= 0)
             {
@@ -40,7 +40,7 @@ namespace ODataProvider
             columnMap.s("sps:Version", versionIndex);
             for (int i = 0; i < fieldSize; i++)
             {
-                String fieldName = args.LQ("fieldName", i);
+                String fieldName = args.GetVariableAt("fieldName", i);
                 // Field keys are made lower case here and in the lookup below, so both must use
                 // the same rule.
                 columnMap.s("sps:" + fieldName.ToLower(), columnCount);
@@ -79,7 +79,7 @@ namespace ODataProvider
 
                 for (int i = 0; i < fieldSize; i++)
                 {
-                    string fieldName = args.LQ("fieldName", i);
+                    string fieldName = args.GetVariableAt("fieldName", i);
 
                     int columnIndex = (int)columnMap.r("sps:" + fieldName.ToLower());
 
@@ -103,8 +103,8 @@ namespace ODataProvider
 
             for (int i = 0; i < rows.Length; i++)
             {
-                args.Qk().DB(true);
-                args.Qk().DR(rows[i]);
+                args.GetWorkItem().DB(true);
+                args.GetWorkItem().DR(rows[i]);
                 args.PushResult();
             }
         }

@@ -38,14 +38,14 @@ namespace ODataProvider
 
 
 
-            int columnCount = this.context.DE("internalname");
+            int columnCount = this.context.GetVariableIndex("internalname");
 
             for (int j = 0; j < columnCount; j++)
             {
                 // Keys are made by StringHelper.ToLowerCase on the internal name with an "sps:" prefix.
                 // When a name comes again, the second one becomes its "_id" column, which holds
                 // lookup, user and taxonomy IDs.
-                string key = "sps:" + StringHelper.ToLowerCase(this.context.LQ("internalname", j));
+                string key = "sps:" + StringHelper.ToLowerCase(this.context.GetVariableAt("internalname", j));
                 if (columnMap.ContainsKey(key))
                 {
                     columnMap.s(key + "_id", j);
@@ -85,8 +85,8 @@ namespace ODataProvider
 
         public void ProcessVersions(ParsedEntry entry)
         {
-            this.context.Qk().DB(true);
-            this.context.Qk().Dp(columnMap);
+            this.context.GetWorkItem().DB(true);
+            this.context.GetWorkItem().Dp(columnMap);
 
             EventQueue row = new EventQueue();
             row.vQ(columnMap.e());
@@ -97,7 +97,7 @@ namespace ODataProvider
                 object value = entry.propertyValues.vS(v);
                 AddValue(row, name, value);
             }
-            this.context.Qk().Dz(row);
+            this.context.GetWorkItem().Dz(row);
 
             this.context.PushResult();
         }

@@ -10,7 +10,7 @@ namespace ODataProvider
 
 		public void SendRequest(CommandArguments sm, string postdata, string method, string url, IRequestEvents transformer, bool autocharset, bool grabcookie)
 		{
-			HttpRequest sc = new HttpRequest(sm.Qt());
+			HttpRequest sc = new HttpRequest(sm.GetVariables());
 			sc.ly(grabcookie);
 			sc.lJ("application/json");
 			sc.iO(url);

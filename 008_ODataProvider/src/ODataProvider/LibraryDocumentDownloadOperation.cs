@@ -80,7 +80,7 @@ namespace ODataProvider{
 		private string ResolveLibraryName(string a)
 		{
 			string b = a;
-			SharePointConnection2 connection = (SharePointConnection2)this.request.DD("connection");
+			SharePointConnection2 connection = (SharePointConnection2)this.request.GetContextProperty("connection");
 			TableInfoList tables;
 			try
 			{

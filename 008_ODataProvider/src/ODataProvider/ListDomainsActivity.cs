@@ -18,11 +18,11 @@ batch.h();
 int index=0;
 // The number of names sets the loop length; shorter description or permission lists leave fields
 // unset.
-while(index<args.DE("name")){
-if(args.DE("name")>index)batch.c(index,args.LQ("name",index));
-if(args.DE("description")>index)batch.h(index,args.LQ("description",index));
+while(index<args.GetVariableIndex("name")){
+if(args.GetVariableIndex("name")>index)batch.c(index,args.GetVariableAt("name",index));
+if(args.GetVariableIndex("description")>index)batch.h(index,args.GetVariableAt("description",index));
 // Permissions arrive as text and are parsed to a number before they are queued.
-if(args.DE("permissions")>index)batch.P(index,StringHelper.ToInt(args.LQ("permissions",index)));
+if(args.GetVariableIndex("permissions")>index)batch.P(index,StringHelper.ToInt(args.GetVariableAt("permissions",index)));
 index++;
 }
 // The queued entries go out together in this call.

@@ -101,8 +101,8 @@ namespace ODataProvider
         /// </summary>
         protected internal static string ExtractRealm(CommandArguments args, string siteUrl)
         {
-            BuilderState state = args.Qo();
-            StringHelper.jL(args.Qt(), state, false);
+            BuilderState state = args.CreateItem();
+            StringHelper.jL(args.GetVariables(), state, false);
             HttpRequest request = new HttpRequest(state);
             HttpRequestHandler handler = new HttpRequestHandler(request);
 

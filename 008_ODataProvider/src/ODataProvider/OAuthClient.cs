@@ -46,8 +46,8 @@ internal class OAuthClient
         bool noArguments = arguments == null;
         if (!noArguments)
         {
-            settings = arguments.Qo();
-            StringHelper.jL(arguments.Qt(), settings, false);
+            settings = arguments.CreateItem();
+            StringHelper.jL(arguments.GetVariables(), settings, false);
         }
         ResetState();
     }

@@ -617,7 +617,7 @@ namespace ODataProvider {
             context.SetSignMethod(settings.DL("sign_method"));
             context.SetGrantType(settings.DL("grant_type"));
             context.SetPostData(settings.DL("post_data"));
-            context.SetParameters(StringHelper.UZ(settings.Qt(), "param:*"));
+            context.SetParameters(StringHelper.UZ(settings.GetVariables(), "param:*"));
             if (!StringHelper.GD(settings.DL("state"))){
                 context.GetParameters().s("state", settings.DL("state"));
             }

@@ -69,7 +69,7 @@ namespace ODataProvider {
       if ( !UseClientSidePaging ) { UseClientSidePaging = Connection.xy( "UseClientSidePaging", false ); }
 
       bool isNavigation = false;
-      parser = ( EvdeFen.Sql.SqlParser )args.DD( "query" );
+      parser = ( EvdeFen.Sql.SqlParser )args.GetContextProperty( "query" );
       EvdeFen.Sql.TableInfo table = ColumnProvider.Y( args, parser.GetSelect().GetTableName(), true );
       string entitySet = null;
 
@@ -151,7 +151,7 @@ namespace ODataProvider {
         }
       }
 
-      IPageProvider pageProvider = ( IPageProvider )args.DD( "pageprovider" );
+      IPageProvider pageProvider = ( IPageProvider )args.GetContextProperty( "pageprovider" );
 
       pageNumber = 0;
       // A row limit is kept only when top applies, the filter translated fully and the table is
@@ -604,10 +604,10 @@ namespace ODataProvider {
         // UseIdUrl is off while the key predicate is built and is restored only when a URL
         // results.
         UseIdUrl = false;
-        string url = BuildKeyPredicate( keyValues, ColumnProvider.Y( args, parentName, false ), GetODataVersionNumber(), false, args.Qt(), "" );
+        string url = BuildKeyPredicate( keyValues, ColumnProvider.Y( args, parentName, false ), GetODataVersionNumber(), false, args.GetVariables(), "" );
 
         if ( !StringHelper.GD( url ) ) {
-          CollectKeyValues( columns, this.ColumnMap, args.Qt() );
+          CollectKeyValues( columns, this.ColumnMap, args.GetVariables() );
 
           UseIdUrl = useIdUrl;
           RequestData.AI( "url", url );

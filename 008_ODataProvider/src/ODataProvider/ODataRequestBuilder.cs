@@ -11,10 +11,10 @@ namespace ODataProvider {
 		protected internal void Initialize(CommandArguments args)
 		{
 			this.Context = args;
-			this.RequestData = args.Qo();
-			StringHelper.jL(args.Qt(), this.RequestData, false);
+			this.RequestData = args.CreateItem();
+			StringHelper.jL(args.GetVariables(), this.RequestData, false);
 			StringHelper.jM(this.RequestData, ErrorXPaths.MessageXPaths, ErrorXPaths.CodeXPaths);
-			this.Connection = (SharePointConnection2) args.DD("connection");
+			this.Connection = (SharePointConnection2) args.GetContextProperty("connection");
 			ConnectionAuthHelper.ApplyConnectionProperties(args, this.RequestData, this.Connection);
 			bool flag = StringHelper.GD(this.Connection.GetConnectionProperty("DateTimeFormat"));
 			if ( !flag )
@@ -67,7 +67,7 @@ namespace ODataProvider {
 			flag = !this.UseCsrfToken;
 			if ( !flag )
 			{
-				SqlParser parser = (SqlParser) args.DD("query");
+				SqlParser parser = (SqlParser) args.GetContextProperty("query");
 				flag = parser == null || parser.GetStatement() == null;
 				if ( !flag )
 				{
@@ -514,9 +514,9 @@ namespace ODataProvider {
 			bool flag = !row.Dx();
 			if ( !flag )
 			{
-				this.Context.Qk().DB(true);
-				this.Context.Qk().Dz(row.Dg());
-				this.Context.Qk().Dp(row.DU());
+				this.Context.GetWorkItem().DB(true);
+				this.Context.GetWorkItem().Dz(row.Dg());
+				this.Context.GetWorkItem().Dp(row.DU());
 			}
 			flag = !remap;
 			if ( !flag )
@@ -607,7 +607,7 @@ namespace ODataProvider {
 				}
 				remap = false;
 			}
-			this.ConvertDateTimeFields(this.Context.Qk(), dateTimeColumns);
+			this.ConvertDateTimeFields(this.Context.GetWorkItem(), dateTimeColumns);
 			flag = count >= maxRows && maxRows > 0;
 			if ( !flag )
 			{
@@ -812,7 +812,7 @@ namespace ODataProvider {
 					flag = !this.UseIdUrl;
 					if ( !flag )
 					{
-						BuilderState idRow = this.Context.Qo();
+						BuilderState idRow = this.Context.CreateItem();
 						rows[0] = idRow;
 						flag = column.Caption.ToLower().IndexOf("http://") == 0 || column.Caption.ToLower().IndexOf("https://") == 0;
 						if ( !flag )
@@ -847,7 +847,7 @@ namespace ODataProvider {
 										flag = !targetColumns.gi(columnIndex);
 										if ( !flag )
 										{
-											rows[0] = this.Context.Qo();
+											rows[0] = this.Context.CreateItem();
 											rows[0].AI(targetColumns.i(columnIndex), column.Caption);
 											break;
 										}
@@ -962,7 +962,7 @@ namespace ODataProvider {
 			{
 				CamlStringBuilder reference = new CamlStringBuilder();
 				reference.vQ(baseUrl + "/" + StringHelper.UrlEncode(entitySet) + "(");
-				BuilderState[] rows = new[]{this.Context.Qo()};
+				BuilderState[] rows = new[]{this.Context.CreateItem()};
 				bool first = true;
 				ColumnEnumerator<ColumnMetadata> enumerator = items.b();
 				try
@@ -1347,7 +1347,7 @@ namespace ODataProvider {
 		
 		protected internal void ExecuteInsert(CommandArguments args, StringDictionary<string, ColumnInfo> properties, ConnectionCommandBase command, string entitySetName, string url, string id, string indent)
 		{
-			SqlParser parser = (SqlParser) args.DD("query");
+			SqlParser parser = (SqlParser) args.GetContextProperty("query");
 			TableInfo table = ColumnProvider.Y(args, parser.GetStatement().GetTableName(), true);
 			ColumnResolver columns = ColumnProvider.Y((IDataConnection) this.Connection, table.GetCatalogName(), table.GetSchemaName(), parser.GetStatement().GetTableName());
 			this.RequestData.AI("entityname", columns.UC(0, "other:entityname"));
@@ -1822,7 +1822,7 @@ namespace ODataProvider {
 		
 		protected internal virtual void EnsureCsrfToken()
 		{
-			bool flag = this.Context.DD("EnsuringCSRF") == null;
+			bool flag = this.Context.GetContextProperty("EnsuringCSRF") == null;
 			if ( !flag )
 			{
 				return ;

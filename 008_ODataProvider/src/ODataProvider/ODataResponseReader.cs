@@ -41,7 +41,7 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
     base.Context = args;
     SetODataVersion(base.Context.DL("odataversion"));
     useIdUrl = StringHelper.ToBool(base.Context.DL("useidurl"), useIdUrl);
-    String [] parentIdNames = args.Qt().Do("parentid:*");
+    String [] parentIdNames = args.GetVariables().Do("parentid:*");
     foreach (String name in parentIdNames) {
       // Strips the 9-character "parentid:" prefix, so "parentid:Orders" is stored as "Orders".
       parentIds.O(TextHelper.Substring(name, 9), args.DL(name));
@@ -282,9 +282,9 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
     if (!StringHelper.GD(args.DL("xpathentityname"))) {
       entityName = args.DL("xpathentityname");
     }
-    int subRepeatCount = base.Context.DE("subrepeatXPaths");
+    int subRepeatCount = base.Context.GetVariableIndex("subrepeatXPaths");
     for (int i = 0; i < subRepeatCount; i++) {
-      subRepeatPaths.Add(base.Context.LQ("subrepeatXPaths", i));
+      subRepeatPaths.Add(base.Context.GetVariableAt("subrepeatXPaths", i));
     }
     // Inside this branch PushOnNavigation is never empty, so the check below always takes its else
     // side.
@@ -335,8 +335,8 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
             repeatPaths.Add("/json/" + PushOnNavigation);
             // Element maps apply only to the single-entity case; the entity-set case does not add
             // them.
-            for (int i = 0; i < args.DE("elementmap:path"); i++) {
-              nameMap.s("/json/" + args.LQ("elementmap:path", i), args.LQ("elementmap:name", i));
+            for (int i = 0; i < args.GetVariableIndex("elementmap:path"); i++) {
+              nameMap.s("/json/" + args.GetVariableAt("elementmap:path", i), args.GetVariableAt("elementmap:name", i));
             }
             MapRepeatPaths(nameMap, repeatPaths, subRepeatPaths, collectionMap, collections);
             if (navigationType.Equals("Collection")) {
@@ -369,9 +369,9 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
       jsonWriter.WriteInt(JsonToXmlWriter.DefaultIndent);
       jsonWriter.SetResultHandler(this);
       jsonWriter.WriteChar('_');
-      if (args.DE("setcustompaths") > 0) {
-        for (int i = 0; i < args.DE("setcustompaths"); i++) {
-          repeatPaths.Add(args.LQ("setcustompaths", i));
+      if (args.GetVariableIndex("setcustompaths") > 0) {
+        for (int i = 0; i < args.GetVariableIndex("setcustompaths"); i++) {
+          repeatPaths.Add(args.GetVariableAt("setcustompaths", i));
         }
       } else {
         if (parentType.Equals("EntitySet") && !"id".Equals(args.DL("urltype"))) {
@@ -400,13 +400,13 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
         String name = (String) names.DS();
         nameMap.s(name, collectionMap.r(name));
       }
-      for (int i = 0; i < args.DE("elementmap:path"); i++) {
-        nameMap.s("/json/" + args.LQ("elementmap:path", i), args.LQ("elementmap:name", i));
+      for (int i = 0; i < args.GetVariableIndex("elementmap:path"); i++) {
+        nameMap.s("/json/" + args.GetVariableAt("elementmap:path", i), args.GetVariableAt("elementmap:name", i));
       }
       if (StringHelper.ToBool(base.Context.DL("setrepeatnameelementmap"), false)) {
         NameValueStore repeatNameMap = new NameValueStore();
-        for (int i = 0; i < args.DE("repeatnameelementmap:path"); i++) {
-          repeatNameMap.s("/json/" + args.LQ("repeatnameelementmap:path", i), args.LQ("repeatnameelementmap:name", i));
+        for (int i = 0; i < args.GetVariableIndex("repeatnameelementmap:path"); i++) {
+          repeatNameMap.s("/json/" + args.GetVariableAt("repeatnameelementmap:path", i), args.GetVariableAt("repeatnameelementmap:name", i));
         }
         jsonWriter.SetElementNameMap(repeatNameMap);
       }
@@ -416,9 +416,9 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
   }
 
   private static void AddRenamePaths(CommandArguments args, String prefix, NameValueStore map) {
-    if (args.DE("renamepath") > 0) {
-      for (int i = 0; i < args.DE("renamepath"); i++) {
-        map.s(prefix + args.LQ("renamepath", i), args.LQ("rename", i));
+    if (args.GetVariableIndex("renamepath") > 0) {
+      for (int i = 0; i < args.GetVariableIndex("renamepath"); i++) {
+        map.s(prefix + args.GetVariableAt("renamepath", i), args.GetVariableAt("rename", i));
       }
     }
   }
@@ -507,8 +507,8 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
     }
     int index = 0;
     if (headers != null) {
-      NameValueStore columns = (NameValueStore) args.Qk().DU();
-      EventQueue values = (EventQueue) args.Qk().Dg();
+      NameValueStore columns = (NameValueStore) args.GetWorkItem().DU();
+      EventQueue values = (EventQueue) args.GetWorkItem().Dg();
       if (!columns.ContainsKey("fullurl")) {
         // A "fullurl" column is added once. The values are padded with nulls up to its index, so
         // the request URL lines up with that column.
@@ -522,8 +522,8 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
       while (names.Dn()) {
         index++;
         String name = (String) names.DS();
-        args.Qk().UH("odata:header_name", name, index);
-        args.Qk().UH("odata:header_value", (String) headers.r(name), index);
+        args.GetWorkItem().UH("odata:header_name", name, index);
+        args.GetWorkItem().UH("odata:header_value", (String) headers.r(name), index);
       }
     }
     if (cookies != null) {
@@ -535,8 +535,8 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
         cookieText.vQ(cookieText.X() > 0 ? "; " : "").vQ(name).vQ("=").vQ(cookies.r(name));
       }
       index++;
-      args.Qk().UH("odata:header_name", "cookies", index);
-      args.Qk().UH("odata:header_value", cookieText.ToString(), index);
+      args.GetWorkItem().UH("odata:header_name", "cookies", index);
+      args.GetWorkItem().UH("odata:header_value", cookieText.ToString(), index);
     }
     args.PushResult();
   }

@@ -11,7 +11,7 @@ namespace ODataProvider {
 
       SsoAuthenticator.ConfigureSsoCookie( Connection, args, RequestData );
 
-      EvdeFen.Sql.SqlParser parser = ( EvdeFen.Sql.SqlParser )args.DD( "query" );
+      EvdeFen.Sql.SqlParser parser = ( EvdeFen.Sql.SqlParser )args.GetContextProperty( "query" );
       if ( parser != null && parser.GetStatement() != null ) {
         // Queries with a statement use the expand-all policy with the table's metadata.
         Options = new ExpandAllQueryPolicy();

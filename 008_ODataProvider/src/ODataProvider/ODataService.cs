@@ -52,7 +52,7 @@ namespace ODataProvider {
 		/// <param name="queryType"></param>
 		public void ExecuteRequest(string outputTables, string queryType, string httpmethod) {
 			setEncoding(Context.DL("charset"));
-			HttpRequest rText = new HttpRequest(Context.Qt());
+			HttpRequest rText = new HttpRequest(Context.GetVariables());
 			string count = Context.DL("count");
 
 			if (StringHelper.GD(httpmethod)) {
@@ -145,8 +145,8 @@ namespace ODataProvider {
 				}
 				// Count-only output is one "count" column built from the reply bytes, then the row
 				// is emitted and the method returns without running the normal reader.
-				Context.Qk().DB(true);
-				Context.Qk().AI("count", StringHelper.jP(b, skipCount, b.Length - skipCount));
+				Context.GetWorkItem().DB(true);
+				Context.GetWorkItem().AI("count", StringHelper.jP(b, skipCount, b.Length - skipCount));
 				//Build the response columns.			
 				Context.PushResult();
 				return;
@@ -186,7 +186,7 @@ namespace ODataProvider {
 					murl = BuildUrl(Context.DL("url"), "metadata");
 				}
 
-				HttpRequest rText = new HttpRequest(Context.Qt());
+				HttpRequest rText = new HttpRequest(Context.GetVariables());
 				AddODataVersion(rText);
 				// The metadata request must not carry an accept header left from earlier settings;
 				// only the version headers stay.
@@ -210,7 +210,7 @@ namespace ODataProvider {
 
 		private void ReadServiceDocument(bool getMetaData) {
 			setEncoding(Context.DL("charset"));
-			HttpRequest rText = new HttpRequest(Context.Qt());
+			HttpRequest rText = new HttpRequest(Context.GetVariables());
 			
 			//Lets make sure the full URL is specified
 			string outputTables = "";
@@ -295,7 +295,7 @@ namespace ODataProvider {
 		/// <param name="httpmethod"></param>
 		public void InsertEntity(string httpmethod) {
 			setEncoding(Context.DL("charset"));
-			HttpRequest rText = new HttpRequest(Context.Qt());
+			HttpRequest rText = new HttpRequest(Context.GetVariables());
 			if (this.PayloadFormat.Equals("")) {
 				this.PayloadFormat = "XML";
 			}
@@ -381,7 +381,7 @@ namespace ODataProvider {
 		/// <param name="httpmethod"></param>
 		public void UpdateEntity(string httpmethod) {
 			setEncoding(Context.DL("charset"));
-			HttpRequest rText = new HttpRequest(Context.Qt());
+			HttpRequest rText = new HttpRequest(Context.GetVariables());
 			
 			//reset dataformat if it is null
 			if (this.PayloadFormat.Equals("")) {
@@ -482,7 +482,7 @@ namespace ODataProvider {
 		/// <param name="httpmethod"></param>
 		public void DeleteEntity(string httpmethod) {
 			setEncoding(Context.DL("charset"));
-			HttpRequest rText = new HttpRequest(Context.Qt());
+			HttpRequest rText = new HttpRequest(Context.GetVariables());
 			string outputTables = "";
 			
 			//reset httpmethod if it is null
@@ -533,7 +533,7 @@ namespace ODataProvider {
 		}
 
 		public void ExecuteBatch() {
-			HttpRequest rText = new HttpRequest(Context.Qt());
+			HttpRequest rText = new HttpRequest(Context.GetVariables());
 			string outputTables = "";
 
 			//Construct the url - Ex: http://foo.example/Northwind.svc/$batch?customurlparams
@@ -641,7 +641,7 @@ namespace ODataProvider {
 		/// <param name="url"></param>
 		public void InvokeOperation(string url) {
 			setEncoding(Context.DL("charset"));
-			HttpRequest rText = new HttpRequest(Context.Qt());
+			HttpRequest rText = new HttpRequest(Context.GetVariables());
 			string httpmethod = Context.DL("httpmethod");
 
 			//Now we will actually pull down the resource
@@ -671,7 +671,7 @@ namespace ODataProvider {
 		/// <param name="url"></param>
 		/// <param name="navigationset"></param>
 		public void LoadLinks(string url, string navigationset) {
-			HttpRequest rText = new HttpRequest(Context.Qt());
+			HttpRequest rText = new HttpRequest(Context.GetVariables());
 			
 			if (!url.EndsWith("/")) {
 				url = url + "/";
@@ -731,7 +731,7 @@ namespace ODataProvider {
 
 		public void AddLink(string url, string resourceurl, string resourcename) {
 			setEncoding(Context.DL("charset"));
-			HttpRequest rText = new HttpRequest(Context.Qt());
+			HttpRequest rText = new HttpRequest(Context.GetVariables());
 			rText.lJ("application/xml");
 
 			// AddLink does not add a trailing '/', so url must already end with one.
@@ -771,7 +771,7 @@ namespace ODataProvider {
 
 		public void DeleteLink(string url, string resourcename) {
 			setEncoding(Context.DL("charset"));
-			HttpRequest rText = new HttpRequest(Context.Qt());
+			HttpRequest rText = new HttpRequest(Context.GetVariables());
 
 			if (!url.EndsWith("/")) {
 				url = url + "/";
@@ -983,8 +983,8 @@ namespace ODataProvider {
 			try {
 				bool hasToken = !StringHelper.GD(Context.DL("token")) || !StringHelper.GD(Context.DL("oauthaccesstoken"));
 				if (hasToken) {
-					BuilderState attributes = this.Context.Qo();
-					StringHelper.jL(Context.Qt(), attributes, false);
+					BuilderState attributes = this.Context.CreateItem();
+					StringHelper.jL(Context.GetVariables(), attributes, false);
 					OAuthFlow.LoadOAuthSettings(attributes);
 					OAuthContext rauto = OAuthContext.CreateFromParameters(attributes);
 					rauto.SetSettings(Context);
@@ -1037,8 +1037,8 @@ namespace ODataProvider {
 					throw new ConnectorFaultException(StringHelper.GetMessage(ex));
 				}
 				//search for other keyNotFoundExceptions
-				for (int k = 0; k < this.Context.DE("keynotfoundmessage"); k++) {
-					string msg = Context.LQ("keynotfoundmessage", k);
+				for (int k = 0; k < this.Context.GetVariableIndex("keynotfoundmessage"); k++) {
+					string msg = Context.GetVariableAt("keynotfoundmessage", k);
 					if (!StringHelper.GD(msg) && StringHelper.jW(StringHelper.GetMessage(ex), msg, true)) {
 						throw new ConnectorFaultException(StringHelper.GetMessage(ex));
 					}
@@ -1093,18 +1093,18 @@ namespace ODataProvider {
 		/// Gets the name values for each of the properties and values in the connection
 		/// </summary>
 		protected internal void ParseProperties() {
-			int propertyname = Context.DE("propertyname");
-			int propertyvalue = Context.DE("propertyvalue");
-			int propertytype = Context.DE("propertytype");
+			int propertyname = Context.GetVariableIndex("propertyname");
+			int propertyvalue = Context.GetVariableIndex("propertyvalue");
+			int propertytype = Context.GetVariableIndex("propertytype");
 			// Property names, values and types are parallel lists: entry i of each describes one
 			// property, so the three counts must match or nothing is parsed and a ClientException
 			// lists the three counts run together.
 			if (propertyname == propertyvalue && propertyvalue == propertytype) {
 				for (int i = 0; i < propertyname; i++) {
 					ColumnMetadata p = new ColumnMetadata();
-					string key = Context.LQ("propertyname", i);
-					string type = Context.LQ("propertytype", i);
-					p.Caption = Context.LQ("propertyvalue", i);
+					string key = Context.GetVariableAt("propertyname", i);
+					string type = Context.GetVariableAt("propertytype", i);
+					p.Caption = Context.GetVariableAt("propertyvalue", i);
 					
 					// A type starting with "#Collection(" is stored as given under its full name;
 					// it is not split into nested parts even if the name has dots.
@@ -1174,7 +1174,7 @@ namespace ODataProvider {
 					} else if (type.IndexOf("Edm.") != 0 && type.IndexOf("Edm.") > -1) {
 						//Special case for OData 3.0 and higher handling null type properties in JSON output
 						if(PayloadFormat.Equals("JSON")) {
-							p.Caption = Context.LQ("propertyvalue", i);
+							p.Caption = Context.GetVariableAt("propertyvalue", i);
 						}
 						p.InternalColumnName = key;
 						p.InternalDataType = TextHelper.Substring(type, 0, type.IndexOf(".Edm."));
@@ -1183,8 +1183,8 @@ namespace ODataProvider {
 					} else {
 						// Plain case: name and type are taken as given, and a later entry with the
 						// same name goes through the same O call as the earlier one.
-						p.InternalColumnName = Context.LQ("propertyname", i);
-						p.InternalDataType = Context.LQ("propertytype", i);
+						p.InternalColumnName = Context.GetVariableAt("propertyname", i);
+						p.InternalDataType = Context.GetVariableAt("propertytype", i);
 						this.PropertyDefinitions.O(p.InternalColumnName, p);
 					}
 				}

@@ -15,7 +15,7 @@ namespace ODataProvider {
     }
 
     public void ExecuteUpdate(CommandArguments args) {
-      EvdeFen.Sql.SqlParser parser = (EvdeFen.Sql.SqlParser)args.DD("query");
+      EvdeFen.Sql.SqlParser parser = (EvdeFen.Sql.SqlParser)args.GetContextProperty("query");
       bool condition = parser.GetUpdate() == null || parser.GetUpdate().GetSelect() != null;
       if (!condition) {
         try {
@@ -42,7 +42,7 @@ namespace ODataProvider {
     private void ExecuteBatchUpdate(CommandArguments args) {
 
       RequestData.AI("useidurl", UseIdUrl.ToString());
-      EvdeFen.Sql.SqlParser parser = (EvdeFen.Sql.SqlParser)args.DD("query");
+      EvdeFen.Sql.SqlParser parser = (EvdeFen.Sql.SqlParser)args.GetContextProperty("query");
       //the option needed to override batch IDs for reproducable tests
       Boolean useFixedIds = !StringHelper.GD(Connection.GetConnectionProperty("HTTPTestFile"));
       String batchId = useFixedIds ? "guid" : Guid.NewGuid().ToString();
@@ -182,7 +182,7 @@ namespace ODataProvider {
       }
       for (int i = 0; i < results.Length; i++) {
         NameValueStore idents = (NameValueStore)batchArray.vJ(i);
-        BuilderState resultRow = Context.Qo();
+        BuilderState resultRow = Context.CreateItem();
         BuilderState response = results[i];
         String errorMessage = response.Dk("error_message");
         resultRow.AI("ErrorMessage", errorMessage);

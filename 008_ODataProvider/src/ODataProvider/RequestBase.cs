@@ -121,7 +121,7 @@ internal abstract class RequestBase : ProtocolBase
 			KerberosSpn = args.DL("kerberosspn");
 			KerberosRealm = args.DL("kerberosrealm");
 			KerberosKdc = args.DL("kerberoskdc");
-			string[] cookieKeys = Parameters.Qt().Do("cookie:*");
+			string[] cookieKeys = Parameters.GetVariables().Do("cookie:*");
 			if (cookieKeys != null)
 			{
 				for (int index = 0; index < cookieKeys.Length; index++)
@@ -130,20 +130,20 @@ internal abstract class RequestBase : ProtocolBase
 					this.Cookies.s(TextHelper.Substring(key, 7), Parameters.DL(key));
 				}
 			}
-			if (args.DE("internalconfig") > 0)
+			if (args.GetVariableIndex("internalconfig") > 0)
 			{
-				int configCount = args.Qt().DM("internalconfig");
+				int configCount = args.GetVariables().DM("internalconfig");
 				InternalConfig = new string[configCount];
 				for (int index = 0; index < configCount; index++)
 				{
-					InternalConfig[index] = args.LQ("internalconfig", index);
+					InternalConfig[index] = args.GetVariableAt("internalconfig", index);
 				}
 			}
 			RecordToFile = args.DL("recordtofile");
-			if (args.DE("header:name") > 0)
+			if (args.GetVariableIndex("header:name") > 0)
 			{
-				int nameCount = args.Qt().DM("header:name");
-				int valueCount = args.DE("header:value");
+				int nameCount = args.GetVariables().DM("header:name");
+				int valueCount = args.GetVariableIndex("header:value");
 				if (nameCount != valueCount)
 				{
 					throw new ClientException("Mismatch between header:name and header:value parameters");
@@ -152,8 +152,8 @@ internal abstract class RequestBase : ProtocolBase
 				HeaderValues = new string[valueCount];
 				for (int index = 0; index < nameCount; index++)
 				{
-					string name = args.LQ("header:name", index);
-					string value = args.LQ("header:value", index);
+					string name = args.GetVariableAt("header:name", index);
+					string value = args.GetVariableAt("header:value", index);
 					HeaderNames[index] = name;
 					HeaderValues[index] = value;
 					Headers.s(name, value);

@@ -260,13 +260,13 @@ namespace ODataProvider
         }
         client.u(certType, certStore, certPassword, certSubject);
       }
-      skip = args.DE("internalconfig") <= 0;
+      skip = args.GetVariableIndex("internalconfig") <= 0;
       if (!skip)
       {
-        configCount = args.DE("internalconfig");
+        configCount = args.GetVariableIndex("internalconfig");
         for (index = 0; index < configCount; index++)
         {
-          client.JP(args.LQ("internalconfig", index));
+          client.JP(args.GetVariableAt("internalconfig", index));
         }
       }
     }
@@ -525,13 +525,13 @@ namespace ODataProvider
         }
         client.O(certType, certStore, certPassword, certSubject);
       }
-      skip = args.DE("internalconfig") <= 0;
+      skip = args.GetVariableIndex("internalconfig") <= 0;
       if (!skip)
       {
-        configCount = args.DE("internalconfig");
+        configCount = args.GetVariableIndex("internalconfig");
         for (index = 0; index < configCount; index++)
         {
-          client.pv(args.LQ("internalconfig", index));
+          client.pv(args.GetVariableAt("internalconfig", index));
         }
       }
     }
@@ -791,13 +791,13 @@ namespace ODataProvider
         client.c(certType, certStore, certPassword, certSubject);
       }
       client.Pe("DateInUtc=TRUE");
-      skip = args.DE("internalconfig") <= 0;
+      skip = args.GetVariableIndex("internalconfig") <= 0;
       if (!skip)
       {
-        configCount = args.DE("internalconfig");
+        configCount = args.GetVariableIndex("internalconfig");
         for (index = 0; index < configCount; index++)
         {
-          client.Pe(args.LQ("internalconfig", index));
+          client.Pe(args.GetVariableAt("internalconfig", index));
         }
       }
     }
@@ -1063,13 +1063,13 @@ namespace ODataProvider
       {
         client.Gc("UseManagedSecurityAPI=" + ODataProvider.StringHelper.ToBool(useManagedApi, false));
       }
-      skip = args.DE("internalconfig") <= 0;
+      skip = args.GetVariableIndex("internalconfig") <= 0;
       if (!skip)
       {
-        configCount = args.DE("internalconfig");
+        configCount = args.GetVariableIndex("internalconfig");
         for (index = 0; index < configCount; index++)
         {
-          client.Gc(args.LQ("internalconfig", index));
+          client.Gc(args.GetVariableAt("internalconfig", index));
         }
       }
     }
@@ -2226,7 +2226,7 @@ namespace ODataProvider
     }
     static int GetProxySslType(CommandArguments args)
     {
-      string sslType = args.LQ("proxy_ssltype", 0);
+      string sslType = args.GetVariableAt("proxy_ssltype", 0);
       int result;
       bool check = !ODataProvider.StringHelper.EqualsIgnoreCase(sslType, "auto");
       if (!check)

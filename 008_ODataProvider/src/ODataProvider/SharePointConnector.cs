@@ -130,7 +130,7 @@ namespace ODataProvider{
 			return result;
 		}
 		private HttpRequest CreateRequest(CommandArguments args, string url){
-			HttpRequest result = new HttpRequest(args.Qt());
+			HttpRequest result = new HttpRequest(args.GetVariables());
 			result.lQ("SSLIncludeCertChain=True");
 			string a = !StringHelper.GD(args.DL("")) ? args.DL("").ToLower() : "none";
 			bool flag = a.Equals("negotiate");

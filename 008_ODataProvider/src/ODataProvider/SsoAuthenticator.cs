@@ -6,9 +6,9 @@ namespace ODataProvider {
     private static string[] errorCodePaths = new string[] { "/json/error_codes" };
 
     public BuilderState ExtractResult(CommandArguments args) {
-      BuilderState result = args.Qo();
-      StringHelper.jL(args.Qt(), result, true);
-      EvdeFen.Sql.IDataConnection connection = (EvdeFen.Sql.IDataConnection)args.DD("connection");
+      BuilderState result = args.CreateItem();
+      StringHelper.jL(args.GetVariables(), result, true);
+      EvdeFen.Sql.IDataConnection connection = (EvdeFen.Sql.IDataConnection)args.GetContextProperty("connection");
       ColumnProvider.c(result, connection);
       StringHelper.jM(result, errorDescriptionPaths, errorCodePaths);
       return result;

@@ -12,7 +12,7 @@ internal class StoredProcedureOperation : ODataRequestBuilder, ConnectionCommand
     if (!Connection.GetBoolProperty("UseDynamicStoredProcedures", false)) {
       return;
     }
-    EvdeFen.Sql.SqlParser query = (EvdeFen.Sql.SqlParser) args.DD("query");
+    EvdeFen.Sql.SqlParser query = (EvdeFen.Sql.SqlParser) args.GetContextProperty("query");
     if (query.IsStoredProcedure()) {
       EvdeFen.Sql.SqlExecStatement exec = query.GetExec();
       EvdeFen.Sql.SpInfo[] procedures = null;

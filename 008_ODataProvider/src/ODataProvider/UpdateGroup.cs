@@ -22,23 +22,23 @@ internal class UpdateGroup : ConnectionCommandBase {
       this.batch.Y();
       // Every field is written at index 0, so only the first value of each input is used.
       if (!StringHelper.GD(args.DL("name"))) {
-        this.batch.i(0, args.LQ("name",0));
+        this.batch.i(0, args.GetVariableAt("name",0));
       }
       if (!StringHelper.GD(args.DL("newname"))) {
-        this.batch.e(0, args.LQ("newname",0));
+        this.batch.e(0, args.GetVariableAt("newname",0));
       }
       if (!StringHelper.GD(args.DL("description"))) {
-        this.batch.s(0, args.LQ("description",0));
+        this.batch.s(0, args.GetVariableAt("description",0));
       }
       if (!StringHelper.GD(args.DL("ownerlogin"))) {
-        this.batch.O(0, args.LQ("ownerlogin",0));
+        this.batch.O(0, args.GetVariableAt("ownerlogin",0));
       }
       if (!StringHelper.GD(args.DL("defaultlogin"))) {
-        this.batch.r(0, args.LQ("defaultlogin",0));
+        this.batch.r(0, args.GetVariableAt("defaultlogin",0));
       }
       if (!StringHelper.GD(args.DL("ownertype"))) {
         // Any owner type other than "user", ignoring case, is treated as a group (1).
-        if (args.LQ("ownertype",0).ToLower().Equals("user")) {
+        if (args.GetVariableAt("ownertype",0).ToLower().Equals("user")) {
           this.batch.u(0, 0);
         }else {
           this.batch.u(0, 1);

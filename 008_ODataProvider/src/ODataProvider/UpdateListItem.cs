@@ -35,8 +35,8 @@ namespace ODataProvider
 				SharePointConnectionBuilder.LogDiagnosticsWithException(args, request, ex);
 				throw new ClientException(ex);
 			}
-			var nameCount = args.DE("name");
-			var valueCount = args.DE("value");
+			var nameCount = args.GetVariableIndex("name");
+			var valueCount = args.GetVariableIndex("value");
 			// Each name# needs a matching value#, for example two names with one value fail before
 			// any request is built.
 			if (nameCount != valueCount)
@@ -54,17 +54,17 @@ namespace ODataProvider
 						request.V();
 						// Every batch item gets one slot per "fieldname" entry, so all items share
 						// the same field list.
-						request.c(item, args.DE("fieldname"));
+						request.c(item, args.GetVariableIndex("fieldname"));
 						for (var field = 0; field < request.i(item); field++)
 						{
 							request.m(item, field);
-							var fieldName = args.LQ("fieldname", field);
+							var fieldName = args.GetVariableAt("fieldname", field);
 							request.e(item, fieldName);
 							// The value is looked up by the field's name and the item index, so
 							// field "Title" of item 2 reads Title#3 style input at index 2.
-							var value = args.LQ(request.e(item), item);
+							var value = args.GetVariableAt(request.e(item), item);
 							value = !StringHelper.GD(value) ? StringHelper.EscapeXml(value) : "";
-							var format = args.LQ("format", field);
+							var format = args.GetVariableAt("format", field);
 							if (!StringHelper.GD(format))
 							{
 								format = format.ToLower();
@@ -99,9 +99,9 @@ namespace ODataProvider
 					request.i(item, args.DL("itemid"));
 					for (var field = 0; field < valueCount; field++)
 					{
-						var formatted = SharePointConnectionBuilder.FormatValue(args.LQ("value", field), args.LQ("format", field));
+						var formatted = SharePointConnectionBuilder.FormatValue(args.GetVariableAt("value", field), args.GetVariableAt("format", field));
 						request.m(item, field + 1);
-						request.e(item, args.LQ("name", field));
+						request.e(item, args.GetVariableAt("name", field));
 						request.i(item, formatted);
 					}
 				}

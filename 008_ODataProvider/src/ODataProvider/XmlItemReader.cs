@@ -668,9 +668,9 @@ namespace ODataProvider {
 			for (int row = 0; row < rowCount; row++) {
 				BuilderState item;
 				if (batched) {
-					item = itemContext.Qo();
+					item = itemContext.CreateItem();
 				} else {
-					item = itemContext.Qk();
+					item = itemContext.GetWorkItem();
 				}
 				if (IsCacheContent()) {
 					item.DB(true);
@@ -678,7 +678,7 @@ namespace ODataProvider {
 					item.Dp(indexes);
 				} else {
 					item.Dy("*");
-					BuilderState values = itemContext.Qo();
+					BuilderState values = itemContext.CreateItem();
 					KeyEnumerator columns = indexes.i();
 					EventQueue cells = (EventQueue) resultRows.vS(row);
 					int cellCount = cells.F();
@@ -758,7 +758,7 @@ namespace ODataProvider {
 			pendingItems = new ValueList<BuilderState>();
 
 			for (int rowIndex = 0; rowIndex < resultRows.F(); rowIndex++) {
-				BuilderState item = itemContext.Qo();
+				BuilderState item = itemContext.CreateItem();
 				if (IsCacheContent()) {
 					item.DB(true);
 					item.Dz((EventQueue) resultRows.vS(rowIndex));

@@ -456,7 +456,7 @@ namespace ODataProvider {
 				this.EnsurePageProvider();
 				// Each buffered row is handed on through the same context object, either to the
 				// item handler or to the context's own handler.
-				BuilderState row = this.context.Qk();
+				BuilderState row = this.context.GetWorkItem();
 				row.DB(true);
 				row.Dz(this.outputBuffer.TakeRow());
 				row.Dp(this.outputBuffer.GetColumns());
@@ -473,7 +473,7 @@ namespace ODataProvider {
 			if (this.pageProviderCreated || StringHelper.GD(this.lastValue)) {
 				return;
 			}
-			PageProvider provider = (PageProvider)this.context.DD("PAGEPROVIDER");
+			PageProvider provider = (PageProvider)this.context.GetContextProperty("PAGEPROVIDER");
 			provider.Ln(StringHelper.Ui(this.pageTitleFormat, this.lastValue));
 			this.pageProviderCreated = true;
 		}
