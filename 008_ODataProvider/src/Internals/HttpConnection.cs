@@ -881,7 +881,7 @@ namespace ODataProvider
 		/// <summary>Keeps downloaded data: in the file when one is named, else as the FileData output (base64).</summary>
 		public static void j(CommandArguments args, byte[] data, string file)
 		{
-			if (GD(file)) args.LD("FileData", ToBase64(data));
+			if (GD(file)) args.SetProperty("FileData", ToBase64(data));
 			else File.WriteAllBytes(file, data ?? new byte[0]);
 		}
 

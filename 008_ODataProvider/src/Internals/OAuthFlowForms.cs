@@ -111,8 +111,8 @@ namespace ODataProvider
 
 		public static object NextElement(this KeyEnumerator keys) { return keys.DS(); }
 
-		/// <summary>Sets an output value of the operation's item (LD).</summary>
-		public static void SetValue(this CommandArguments arguments, string name, string value) { arguments.LD(name, value); }
+		/// <summary>Sets an output value of the operation's item.</summary>
+		public static void SetValue(this CommandArguments arguments, string name, string value) { arguments.SetProperty(name, value); }
 
 		/// <summary>The (first) input under the name (DL).</summary>
 		public static string GetValue(this CommandArguments arguments, string name) { return arguments.DL(name); }
@@ -126,8 +126,8 @@ namespace ODataProvider
 		/// <summary>Sets the status and its message on the output item.</summary>
 		public static void SetStatus(this CommandArguments arguments, string status, string message)
 		{
-			arguments.LD("status", status);
-			arguments.LD("message", message);
+			arguments.SetProperty("status", status);
+			arguments.SetProperty("message", message);
 		}
 	}
 }

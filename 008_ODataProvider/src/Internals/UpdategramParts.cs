@@ -280,7 +280,7 @@ namespace ODataProvider
 
 		// The names the list item listing (ListItemsActivity) calls these by.
 		public string get(string name) { return this.DL(name); }
-		public void put(string name, string value) { this.LD(name, value); }
+		public void put(string name, string value) { this.SetProperty(name, value); }
 		public int GetFieldCount(string name) { return this.GetVariableIndex(name); }
 		public string GetField(string name, int index) { return this.GetVariableAt(name, index); }
 		public void cloneandexpire() { this.PushResult(); }
@@ -293,9 +293,6 @@ namespace ODataProvider
 			if (service == null && string.Equals(name, "language.service", StringComparison.OrdinalIgnoreCase)) service = new ScriptLanguageService(this);
 			return service;
 		}
-
-		/// <summary>Sets an output value of the item the operation fills.</summary>
-		public void LD(string name, string value) { this.SetProperty(name, value); }
 
 		/// <summary>Pushes the output item as a row of the result with its message (the operations set its values first).</summary>
 		public void Lv(string text, object details)

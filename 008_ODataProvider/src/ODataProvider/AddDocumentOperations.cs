@@ -55,7 +55,7 @@ namespace ODataProvider{
 				enclosure.N(text);
 				enclosure.P(name, text2);
 				SharePointConnectionBuilder.LogDiagnosticsBase(a, enclosure);
-				a.LD("result", "true");
+				a.SetProperty("result", "true");
 				a.Lv("Successfully added the document to document library " + a.DL("library"), null);
 			}
 			catch (Exception ex3)
@@ -149,7 +149,7 @@ namespace ODataProvider{
 			}
 
 			SharePointConnectionBuilder.LogDiagnosticsBase(a, enclosure);
-			a.LD("result", "true");
+			a.SetProperty("result", "true");
 			a.Lv("Successfully added the folder to document library " + a.DL("library"), null);
 		}
 

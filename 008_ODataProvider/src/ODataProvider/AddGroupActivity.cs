@@ -40,13 +40,13 @@ SharePointConnectionBuilder.LogDiagnosticsPrefixedWithException(args,batch,ex);
 throw new ClientException(ex);
 }
 // Only index 0 is read back, so with several names the outputs describe just the first group.
-args.LD("defaultlogin",batch.l(0));
-args.LD("description",batch.m(0));
-args.LD("name",batch.r(0)==null?"":batch.r(0));
-args.LD("ownerlogin",batch.c(0));
+args.SetProperty("defaultlogin",batch.l(0));
+args.SetProperty("description",batch.m(0));
+args.SetProperty("name",batch.r(0)==null?"":batch.r(0));
+args.SetProperty("ownerlogin",batch.c(0));
 // Reverses the 0 or 1 mapping made above, so the output reads "User" or "Group".
-if(batch.i(0)==0)args.LD("ownertype","User");
-else args.LD("ownertype","Group");
+if(batch.i(0)==0)args.SetProperty("ownertype","User");
+else args.SetProperty("ownertype","Group");
 args.PushResult();
 SharePointConnectionBuilder.LogDiagnosticsPrefixed(args,batch);
 }

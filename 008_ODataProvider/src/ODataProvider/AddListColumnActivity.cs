@@ -39,7 +39,7 @@ writer.G(row,required);
 // Settings are applied to the row before the write, because the write sends the row as it stands.
 writer.nE(row,0);
 writer.Gs(listName);
-args.LD("Result","Success");
+args.SetProperty("Result","Success");
 args.PushResult();
 }
 public string GetDescription() {

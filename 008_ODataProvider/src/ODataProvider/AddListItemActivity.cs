@@ -75,15 +75,15 @@ throw new ClientException(ex);
 }
 SharePointConnectionBuilder.LogDiagnostics(args,writer);
 if(!StringHelper.GD(args.DL("itemcount"))) {
-args.LD("soapresponse",writer.Pe("SOAPResponse"));
+args.SetProperty("soapresponse",writer.Pe("SOAPResponse"));
 args.PushResult();
 }else {
-args.LD("@affectedrows","1");
+args.SetProperty("@affectedrows","1");
 args.PushResult();
 // Single mode returns the ID the server assigned to the new item through the ows_ID field of row
 // 0.
-args.LD("id",writer.G(0, "ows_ID"));
-args.LD("result","true");
+args.SetProperty("id",writer.G(0, "ows_ID"));
+args.SetProperty("result","true");
 args.Lv("Successfully added items to "+args.DL("list"),null);
 }
 }

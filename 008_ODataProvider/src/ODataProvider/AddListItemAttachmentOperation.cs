@@ -48,9 +48,9 @@ namespace ODataProvider{
 				if (flag)
 				{
 					text5 = (text5.EndsWith("/") ? text5 : (text5 + "/"));
-					this.context.LD("url", text5 + stateEnumeratorEnclosure.GetStringJq());
-					this.context.LD("success", "True");
-					this.context.LD("result", "True");
+					this.context.SetProperty("url", text5 + stateEnumeratorEnclosure.GetStringJq());
+					this.context.SetProperty("success", "True");
+					this.context.SetProperty("result", "True");
 					this.context.PushResult();
 					return;
 				}

@@ -33,13 +33,13 @@ SharePointConnectionBuilder.LogDiagnosticsPrefixedWithException(args,batch,ex);
 throw new ClientException(ex);
 }
 // Only the user at index 0 is echoed back, whatever the number of users sent.
-args.LD("name",batch.pE(0));
-args.LD("loginname",batch.pk(0));
+args.SetProperty("name",batch.pE(0));
+args.SetProperty("loginname",batch.pk(0));
 // A missing email or notes field is returned as an empty string rather than null.
-args.LD("email",batch.pH(0)??"");
-args.LD("notes",batch.pt(0)??"");
-args.LD("group",args.DL("group")??"");
-args.LD("Result","True");
+args.SetProperty("email",batch.pH(0)??"");
+args.SetProperty("notes",batch.pt(0)??"");
+args.SetProperty("group",args.DL("group")??"");
+args.SetProperty("Result","True");
 args.PushResult();
 SharePointConnectionBuilder.LogDiagnosticsPrefixed(args,batch);
 }

@@ -32,13 +32,13 @@ SharePointConnectionBuilder.LogDiagnosticsPrefixedWithException(args,batch,ex);
 throw new ClientException(ex);
 }
 // Outputs describe only the first user, at index 0.
-args.LD("name",this.batch.pE(0));
-args.LD("loginname",this.batch.pk(0));
+args.SetProperty("name",this.batch.pE(0));
+args.SetProperty("loginname",this.batch.pk(0));
 // Null email or notes become empty strings in the output.
-args.LD("email",this.batch.pH(0)??"");
-args.LD("notes",this.batch.pt(0)??"");
-args.LD("role",args.DL("role")??"");
-args.LD("Result","True");
+args.SetProperty("email",this.batch.pH(0)??"");
+args.SetProperty("notes",this.batch.pt(0)??"");
+args.SetProperty("role",args.DL("role")??"");
+args.SetProperty("Result","True");
 args.PushResult();
 SharePointConnectionBuilder.LogDiagnosticsPrefixed(args,batch);
 }

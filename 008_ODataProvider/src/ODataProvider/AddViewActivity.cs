@@ -26,14 +26,14 @@ try {
 // stored values.
 writer.X();
 SharePointConnectionBuilder.LogDiagnosticsBy(args,writer);
-args.LD("result","true");
-args.LD("viewid",writer.O());
-args.LD("name",writer.T());
-args.LD("list",writer.P());
-args.LD("fields",writer.l());
-args.LD("isdefault",""+writer.W());
-args.LD("query",writer.m());
-args.LD("type",writer.q());
+args.SetProperty("result","true");
+args.SetProperty("viewid",writer.O());
+args.SetProperty("name",writer.T());
+args.SetProperty("list",writer.P());
+args.SetProperty("fields",writer.l());
+args.SetProperty("isdefault",""+writer.W());
+args.SetProperty("query",writer.m());
+args.SetProperty("type",writer.q());
 args.Lv("Successfully added the view to list "+args.DL("list"),null);
 }catch(System.Exception ex) {
 // A failure at any point, including while reading the reply, is logged and raised as a

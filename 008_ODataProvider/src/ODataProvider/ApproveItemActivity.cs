@@ -44,7 +44,7 @@ SharePointConnectionBuilder.LogDiagnosticsWithException(args,writer,ex);
 throw new ClientException(ex);
 }
 SharePointConnectionBuilder.LogDiagnostics(args,writer);
-args.LD("result","true");
+args.SetProperty("result","true");
 args.Lv("Successfully performing approval item on "+args.DL("list"),null);
 }
 public string GetDescription() {

@@ -25,7 +25,7 @@ batch.Js(location.q);
 batch.s(location.I);
 // The check-in comes last, after the file and location are set, and carries the comment.
 batch.P(location.a,comment);
-args.LD("result","true");
+args.SetProperty("result","true");
 args.Lv("Successfully added the document to document library "+args.DL("library"),null);
 }catch(System.Exception ex) {
 // Errors are wrapped in a ClientException without diagnostics logging.

@@ -80,7 +80,7 @@ namespace ODataProvider
 
                 SharePointConnectionBuilder.LogDiagnosticsBase(args, batch);
 
-                args.LD("result", "true");
+                args.SetProperty("result", "true");
 
                 // Both checks must pass: ReturnID must be non-empty and must equal "true" by
                 // StringHelper.EqualsIgnoreCase. Otherwise no item fields or ID are returned.
@@ -94,9 +94,9 @@ namespace ODataProvider
                         // is additionally exposed as FileRef.
                         if (StringHelper.EqualsIgnoreCase("document_name", key))
                         {
-                            args.LD("FileRef", parser.Dk(key));
+                            args.SetProperty("FileRef", parser.Dk(key));
                         }
-                        args.LD(key, parser.Dk(key));
+                        args.SetProperty(key, parser.Dk(key));
 
                     }
                     //Get the ID value.
@@ -109,11 +109,11 @@ namespace ODataProvider
                         batch.sr(listLocation.a);
                         // Only the ows_ID attribute of the first matching row is taken. If several
                         // rows match, the rest are ignored.
-                        args.LD("ID", batch.sJ("/soap:Envelope/soap:Body/GetListItemsResponse/GetListItemsResult/listitems/rs:data/z:row[1]/@ows_ID"));
+                        args.SetProperty("ID", batch.sJ("/soap:Envelope/soap:Body/GetListItemsResponse/GetListItemsResult/listitems/rs:data/z:row[1]/@ows_ID"));
                     }
                     catch (Exception ex)
                     {
-                        args.LD("ID", "");
+                        args.SetProperty("ID", "");
                         SharePointConnectionBuilder.LogDiagnosticsBaseWithException(args, batch, ex);
                     }
                     SharePointConnectionBuilder.LogDiagnosticsBase(args, batch);

@@ -67,7 +67,7 @@ SharePointConnectionBuilder.LogDiagnosticsGc(args, writer);
 SharePointConnectionBuilder.LogDiagnosticsGcWithException(args,writer,ex);
 throw new ClientException(ex);
 }
-args.LD("result","true");
+args.SetProperty("result","true");
 args.Lv("Successfully created list "+args.DL("list"),null);
 }
 public string GetDescription() {

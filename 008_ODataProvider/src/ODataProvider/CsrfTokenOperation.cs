@@ -63,14 +63,14 @@ internal class CsrfTokenOperation : ODataRequestBuilder, ConnectionCommandBase, 
     ColumnProvider.m(cookies, RequestData);
 
     if (!StringHelper.GD(tokenHeaderLine) || !StringHelper.GD(cookies)) {
-      args.LD("success", "True");
-      args.LD("", tokenHeaderLine);
-      args.LD("", cookies);
+      args.SetProperty("success", "True");
+      args.SetProperty("", tokenHeaderLine);
+      args.SetProperty("", cookies);
       connection.SetConnectionProperty("_sapcsrftoken", token);
       connection.SetConnectionProperty("_sapcookie", cookies);
     }
     else {
-      args.LD("success", "False");
+      args.SetProperty("success", "False");
     }
 
     args.PushResult();

@@ -26,8 +26,8 @@ namespace ODataProvider
 				SharePointConnectionBuilder.LogException(args, ex);
 				throw new ClientException(ex);
 			}
-			args.LD("result", "true");
-			args.LD("@affectedrows", "1");
+			args.SetProperty("result", "true");
+			args.SetProperty("@affectedrows", "1");
 		}
 
 		/// <summary>Sends the delete request.</summary>

@@ -46,7 +46,7 @@ namespace ODataProvider {
                 }
                 // The single-record path always reports one affected row once the request returns
                 // without error.
-                args.LD("@affectedrows", "1");
+                args.SetProperty("@affectedrows", "1");
                 args.PushResult();
             } else {
                 // When an HTTP test file is configured, the batch and changeset ids are the fixed

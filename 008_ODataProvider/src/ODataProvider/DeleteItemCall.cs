@@ -47,8 +47,8 @@ namespace ODataProvider
 				throw new ClientException(ex);
 			}
 			SharePointConnectionBuilder.LogDiagnostics(args, request);
-			args.LD("result", "true");
-			args.LD("@affectedrows", "1");
+			args.SetProperty("result", "true");
+			args.SetProperty("@affectedrows", "1");
 			args.Lv("Successfully deleted the item from " + args.DL("list"), null);
 		}
 

@@ -34,7 +34,7 @@ namespace ODataProvider
                 batch.s(location.I);
                 batch.Ja(location.a);
                 // The result is set only after the discard returns without an exception.
-                args.LD("result", "true");
+                args.SetProperty("result", "true");
                 args.Lv("Successfully discard check out the document in document library " + args.DL("library"), null);
             }
             catch (Exception e)

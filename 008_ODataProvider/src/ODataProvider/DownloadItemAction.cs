@@ -33,7 +33,7 @@ namespace ODataProvider
                 writer.Py(remoteFile);
                 SharePointConnectionBuilder.LogDiagnostics(args, writer);
 
-                args.LD("result", "true");
+                args.SetProperty("result", "true");
                 args.Lv("Successfully download the document", null);
             }
             catch (Exception e)

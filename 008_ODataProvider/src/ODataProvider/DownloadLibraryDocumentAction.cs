@@ -43,7 +43,7 @@ namespace ODataProvider
                 // failure.
                 SharePointConnectionBuilder.LogDiagnosticsBase(args, batch);
 
-                args.LD("result", "true");
+                args.SetProperty("result", "true");
                 args.Lv("Successfully download the document from document library " + args.DL("library"), null);
             }
             catch (Exception e)

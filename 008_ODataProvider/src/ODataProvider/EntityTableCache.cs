@@ -64,7 +64,7 @@ namespace ODataProvider {
     protected internal override void SaveColumnMetadata(ColumnMetadata column) {
       // For the Files table, any non-key column is marked as not supporting ORDER BY.
       if (StringHelper.EqualsIgnoreCase("Files", column.TableName) && !column.IsKey) {
-        Context.LD("other:supportsorderby", "false");
+        Context.SetProperty("other:supportsorderby", "false");
       }
       base.SaveColumnMetadata(column);
     }

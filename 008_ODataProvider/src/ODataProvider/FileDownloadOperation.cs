@@ -17,7 +17,7 @@ namespace ODataProvider{
 			HttpRequestExecutor executor = new HttpRequestExecutor();
 			byte[] data = executor.ExecuteRawRequest(a, remoteUrl, "GET");
 			SaveFile(request, data);
-			a.LD("Result", "Success");
+			a.SetProperty("Result", "Success");
 			a.PushResult();
 		}
 

@@ -425,7 +425,7 @@ namespace ODataProvider
             {
                 if (isCollectionResult)
                 {
-                    args.LD("other:iscollection", "true");
+                    args.SetProperty("other:iscollection", "true");
                 }
                 ODataProvider.FunctionProcedureWriter.WriteProcedureColumn(args, procedureName, columnName, typeName, "RESULT_COLUMN", null, null, columnName, typeName, false, isCollection, false);
             }
@@ -493,36 +493,36 @@ namespace ODataProvider
 
         private static void WriteProcedureColumn(ODataProvider.CommandArguments args, string procedureName, string parameterName, string typeName, string direction, string associatedTable, string values, string odataParamName, string odataParamType, bool isFirstBound, bool isCollection, bool isEnumeration)
         {
-	        args.LD("ProcedureName", procedureName);
-            args.LD("ParameterName", (parameterName != null && parameterName.Length > 0 ? parameterName.Replace('.', '_') : "output"));
-	        args.LD("DataTypeName", (isCollection ? "string" : ColumnInfoFactory.K(ODataProvider.EdmTypeMapper.MapEdmNameToTypeCode(typeName))));
-	        args.LD("Direction", direction);
+	        args.SetProperty("ProcedureName", procedureName);
+            args.SetProperty("ParameterName", (parameterName != null && parameterName.Length > 0 ? parameterName.Replace('.', '_') : "output"));
+	        args.SetProperty("DataTypeName", (isCollection ? "string" : ColumnInfoFactory.K(ODataProvider.EdmTypeMapper.MapEdmNameToTypeCode(typeName))));
+	        args.SetProperty("Direction", direction);
 	        if (parameterName != null && parameterName.IndexOf('.') > 0) {
-		        args.LD("other:heirarchy", parameterName);
+		        args.SetProperty("other:heirarchy", parameterName);
 	        }
 	        if (!ODataProvider.StringHelper.GD(associatedTable)) {
-		        args.LD("other:associatedtable", associatedTable);
+		        args.SetProperty("other:associatedtable", associatedTable);
 	        }
 	        if (!ODataProvider.StringHelper.GD(values)) {
-		        args.LD("other:values", values);
+		        args.SetProperty("other:values", values);
 	        }
 	        if (!ODataProvider.StringHelper.GD(odataParamName) && !procedureName.Equals(odataParamName) )
 	        {
-		        args.LD("other:odataparamname", odataParamName);
+		        args.SetProperty("other:odataparamname", odataParamName);
 	        }
 	        if (isCollection)
 	        {
-		        args.LD("other:odataparamtype", "Collection(" + odataParamType + ")");
+		        args.SetProperty("other:odataparamtype", "Collection(" + odataParamType + ")");
             } else
             {
-			    args.LD("other:odataparamtype", odataParamType);
+			    args.SetProperty("other:odataparamtype", odataParamType);
 	        }
 	        if (isEnumeration) {
-		        args.LD("other:isenumeration", "true");
+		        args.SetProperty("other:isenumeration", "true");
 	        }
 	        if (isFirstBound)
             {
-		        args.LD("other:isfirstbound", "true");
+		        args.SetProperty("other:isfirstbound", "true");
             }
 
             if (isFirstBound && isCollection && !parameterName.EndsWith("_table") && !ODataProvider.StringHelper.GD(associatedTable))

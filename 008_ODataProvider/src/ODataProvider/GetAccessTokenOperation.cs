@@ -70,11 +70,11 @@ namespace ODataProvider
 
             if (!StringHelper.GD(oauth.GetToken()))
             {
-                args.LD("OAuthAccessToken", oauth.GetToken());
+                args.SetProperty("OAuthAccessToken", oauth.GetToken());
             }
             if (!StringHelper.GD(oauth.GetTokenSecret()))
             {
-                args.LD("OAuthAccessTokenSecret", oauth.GetTokenSecret());
+                args.SetProperty("OAuthAccessTokenSecret", oauth.GetTokenSecret());
             }
 
             KeyEnumerator resultKeys = oauth.GetParameters().i();
@@ -83,15 +83,15 @@ namespace ODataProvider
                 string name = (string)resultKeys.DS();                
                 if (TextHelper.EqualsIgnoreCase(name, "expires_in"))
                 {
-                    args.LD("ExpiresIn",(string)oauth.GetParameters().r(name));
+                    args.SetProperty("ExpiresIn",(string)oauth.GetParameters().r(name));
                 }
                 else if (TextHelper.EqualsIgnoreCase(name, "refresh_token"))
                 {
-                    args.LD("OAuthRefreshToken", (string)oauth.GetParameters().r(name));
+                    args.SetProperty("OAuthRefreshToken", (string)oauth.GetParameters().r(name));
                 }
                 else
                 {
-                    args.LD("OAuthParam:" + name, (string)oauth.GetParameters().r(name));
+                    args.SetProperty("OAuthParam:" + name, (string)oauth.GetParameters().r(name));
                 }
             }
             args.PushResult();

@@ -48,14 +48,14 @@ namespace ODataProvider
             }
             oauth.SetParameters(extraParameters);
             String url = OAuthFlow.BuildRequestUrl(oauth, args, true);
-            args.LD("url", url);
+            args.SetProperty("url", url);
             if (!StringHelper.GD(oauth.GetToken()))
             {
-                args.LD("OAuthAccessToken", oauth.GetToken());
+                args.SetProperty("OAuthAccessToken", oauth.GetToken());
             }
             if (!StringHelper.GD(oauth.GetTokenSecret()))
             {
-                args.LD("OAuthTokenSecret", oauth.GetTokenSecret());
+                args.SetProperty("OAuthTokenSecret", oauth.GetTokenSecret());
             }
             if (settings.Dk("OAuthVersion").Equals("1.0"))
             {
@@ -67,7 +67,7 @@ namespace ODataProvider
                     {
                         key = TextHelper.Substring(key, key.IndexOf(':') + 1);
                     }
-                    args.LD("OAuthParam:" + key, (String)oauth.GetParameters().r(key));
+                    args.SetProperty("OAuthParam:" + key, (String)oauth.GetParameters().r(key));
                 }
             }
             args.PushResult();

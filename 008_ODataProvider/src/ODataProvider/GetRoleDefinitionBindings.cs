@@ -94,21 +94,21 @@ internal class GetRoleDefinitionBindings : ConnectionCommandBase,IParseListener 
           bkey = (string)mBase.propertyNames.vS(j);
           bvalue = (string)mBase.propertyValues.vS(j);
           if (StringHelper.EqualsIgnoreCase("High",bkey)) {
-            context.LD("PermissionHigh",bvalue);
+            context.SetProperty("PermissionHigh",bvalue);
           } else if (StringHelper.EqualsIgnoreCase("Low",bkey)) {
-            context.LD("PermissionLow",bvalue);
+            context.SetProperty("PermissionLow",bvalue);
           }
         }
       } else if (StringHelper.EqualsIgnoreCase("id",key)) {
-        context.LD("id",(string)value);
+        context.SetProperty("id",(string)value);
       } else if (StringHelper.EqualsIgnoreCase("name",key)) {
-        context.LD("name",(string)value);
+        context.SetProperty("name",(string)value);
       } else if (StringHelper.EqualsIgnoreCase("description",key)) {
-        context.LD("description",(string)value);
+        context.SetProperty("description",(string)value);
       }
     }
     // The type is always written, even when none of the recognised properties were present.
-    context.LD("type", entry.type);
+    context.SetProperty("type", entry.type);
     context.PushResult();
   } // ProcessRecord
 } // GetRoleDefinitionBindings

@@ -70,8 +70,8 @@ internal class GetSubsite : ConnectionCommandBase,IJsonBulkWriter {
   /// </summary>
   public void WriteBulkPair(string title, string url) {
     try {
-      this.context.LD("Title",title);
-      this.context.LD("Url",url);
+      this.context.SetProperty("Title",title);
+      this.context.SetProperty("Url",url);
       this.context.PushResult();
     } catch (CompileException e) {
       this.pendingError = e;

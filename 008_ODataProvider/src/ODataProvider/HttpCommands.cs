@@ -260,7 +260,7 @@ internal sealed class HttpSchema {
 		if(!(cookies.r(name) is EventQueue))
 		{
 		string value=((string)cookies.r(name));
-		args.LD("cookie:"+SanitizeName(name),value);
+		args.SetProperty("cookie:"+SanitizeName(name),value);
 		allCookies=allCookies+name+"="+value+";";
 		}
 		else
@@ -270,13 +270,13 @@ internal sealed class HttpSchema {
 		while(index<values.F())
 		{
 		string value=((string)values.vS(index));
-		args.LD("cookie:"+SanitizeName(name)+"#",value);
+		args.SetProperty("cookie:"+SanitizeName(name)+"#",value);
 		allCookies=allCookies+name+"="+value+";";
 		index++;
 		}
 		}
 		}
-		args.LD("allcookies",allCookies);
+		args.SetProperty("allcookies",allCookies);
 	}
 	internal static void AppendHeaders(CommandArguments args,NameValueStore headers)
 	{
@@ -286,7 +286,7 @@ internal sealed class HttpSchema {
 		string name=((string)keys.DS());
 		if(!(headers.r(name) is EventQueue))
 		{
-		args.LD("header:"+SanitizeName(name),(string)headers.r(name));
+		args.SetProperty("header:"+SanitizeName(name),(string)headers.r(name));
 		}
 		else
 		{
@@ -294,7 +294,7 @@ internal sealed class HttpSchema {
 		int index=0;
 		while(index<values.F())
 		{
-		args.LD("header:"+SanitizeName(name)+"#",(string)values.vS(index));
+		args.SetProperty("header:"+SanitizeName(name)+"#",(string)values.vS(index));
 		index++;
 		}
 		}
@@ -354,16 +354,16 @@ internal class HttpGetCommand:CertificateFilter, ConnectionCommandBase {
 		cookies=handler.GetCookies();
 		headers=handler.GetResponseHeaders();
 		string content=executor.N();
-		args.LD("statuscode",handler.GetStatusLine());
-		args.LD("rss:guid",HttpSchema.ComputeGuid(content));
+		args.SetProperty("statuscode",handler.GetStatusLine());
+		args.SetProperty("rss:guid",HttpSchema.ComputeGuid(content));
 		if(!(handler.GetResponseContentType().Equals("")||handler.GetResponseText().Equals("")))
 		{
-		args.LD("ssl:issuer",handler.GetResponseContentType());
-		args.LD("ssl:subject",handler.GetResponseText());
+		args.SetProperty("ssl:issuer",handler.GetResponseContentType());
+		args.SetProperty("ssl:subject",handler.GetResponseText());
 		}
 		HttpSchema.AppendCookies(args,cookies);
 		HttpSchema.AppendHeaders(args,headers);
-		args.LD("content",content);
+		args.SetProperty("content",content);
 		args.Lv("Get "+args.DL("url"),content);
 	}
 }
@@ -514,18 +514,18 @@ internal class HttpPostCommand:CertificateFilter, ConnectionCommandBase {
 		connection.lJ(contentType);
 		HttpExecutor executor=new HttpExecutor();
 		string content=executor.N(handler,method);
-		args.LD("statuscode",handler.GetStatusLine());
-		args.LD("rss:guid",HttpSchema.ComputeGuid(content));
+		args.SetProperty("statuscode",handler.GetStatusLine());
+		args.SetProperty("rss:guid",HttpSchema.ComputeGuid(content));
 		if(!(handler.GetResponseContentType().Equals("")||handler.GetResponseText().Equals("")))
 		{
-		args.LD("ssl:issuer",handler.GetResponseContentType());
-		args.LD("ssl:subject",handler.GetResponseText());
+		args.SetProperty("ssl:issuer",handler.GetResponseContentType());
+		args.SetProperty("ssl:subject",handler.GetResponseText());
 		}
 		NameValueStore cookies=handler.GetCookies();
 		NameValueStore headers=handler.GetResponseHeaders();
 		HttpSchema.AppendCookies(args,cookies);
 		HttpSchema.AppendHeaders(args,headers);
-		args.LD("content",content);
+		args.SetProperty("content",content);
 		args.Lv(method+" to "+args.DL("url"),content);
 	}
 	private static string GetContentType(string path)

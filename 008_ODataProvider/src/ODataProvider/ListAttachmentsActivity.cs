@@ -45,7 +45,7 @@ namespace ODataProvider
 
 			for(int i = 0; i < mResults.F(); ++i)
 			{
-				rsbevent.LD("url", (String)mResults.vJ(i));
+				rsbevent.SetProperty("url", (String)mResults.vJ(i));
 				rsbevent.PushResult();
 			}
 		}

@@ -45,33 +45,33 @@ namespace ODataProvider
             for (int i = 0; i < columns.G(); i++)
             {
                 ColumnInfo2 column = columns.Cy(i);
-                context.LD("name", column.InternalName);
+                context.SetProperty("name", column.InternalName);
                 // A calculated column with a result type is shown as, for example,
                 // "Calculated(Number)"; with an empty result type only "Calculated" is shown.
                 if (column.FieldType.Equals("Calculated") && !column.ResultType.Equals(""))
                 {
-                    context.LD("type", column.FieldType + "(" + column.ResultType + ")");
+                    context.SetProperty("type", column.FieldType + "(" + column.ResultType + ")");
                 }
                 else
                 {
-                    context.LD("type", column.FieldType);
+                    context.SetProperty("type", column.FieldType);
                 }
                 if (column.FieldType.Equals("TaxonomyFieldType"))
                 {
                     // ColumnIndex is the position recorded at callback time, so these reads
                     // address the same field the column came from.
-                    context.LD("termstoreid", writer.Gc("ListFields[" + column.ColumnIndex + "].SspId"));
-                    context.LD("termsetid", writer.Gc("ListFields[" + column.ColumnIndex + "].TermSetId"));
-                    context.LD("anchorid", writer.Gc("ListFields[" + column.ColumnIndex + "].AnchorId"));
+                    context.SetProperty("termstoreid", writer.Gc("ListFields[" + column.ColumnIndex + "].SspId"));
+                    context.SetProperty("termsetid", writer.Gc("ListFields[" + column.ColumnIndex + "].TermSetId"));
+                    context.SetProperty("anchorid", writer.Gc("ListFields[" + column.ColumnIndex + "].AnchorId"));
                 }
-                context.LD("columnsize", "" + column.ColumnSize);
-                context.LD("displayname", column.DisplayName);
-                context.LD("isrequired", "" + column.IsRequired);
-                context.LD("hidden", "" + column.IsHidden);
-                context.LD("iskey", "" + column.IsKey);
-                context.LD("readonly", "" + column.IsReadOnly);
-                context.LD("frombasetype", "" + column.FromBaseType);
-                context.LD("filterable", "" + column.IsFilterable);
+                context.SetProperty("columnsize", "" + column.ColumnSize);
+                context.SetProperty("displayname", column.DisplayName);
+                context.SetProperty("isrequired", "" + column.IsRequired);
+                context.SetProperty("hidden", "" + column.IsHidden);
+                context.SetProperty("iskey", "" + column.IsKey);
+                context.SetProperty("readonly", "" + column.IsReadOnly);
+                context.SetProperty("frombasetype", "" + column.FromBaseType);
+                context.SetProperty("filterable", "" + column.IsFilterable);
                 // The internal name is also pushed as the row text, which ends the output row for
                 // this column.
                 context.Lv(column.InternalName, "");

@@ -42,23 +42,23 @@ internal class ListDocumentsActivity : ListItemsActivity, ConnectionCommandBase 
 			if (!notMatch) {
 				// The file name, size, check-in comment and checkout user go through
 				// ParseLookupValue. The file type is the only value passed on unchanged.
-				args.LD("filename", ListItemsActivity.ParseLookupValue(value));
+				args.SetProperty("filename", ListItemsActivity.ParseLookupValue(value));
 			} else {
 				notMatch = !field.Equals("File_x0020_Size");
 				if (!notMatch) {
-					args.LD("filesize", ListItemsActivity.ParseLookupValue(value));
+					args.SetProperty("filesize", ListItemsActivity.ParseLookupValue(value));
 				} else {
 					notMatch = !field.Equals("File_x0020_Type");
 					if (!notMatch) {
-						args.LD("filetype", value);
+						args.SetProperty("filetype", value);
 					} else {
 						notMatch = !field.Equals("_CheckinComment");
 						if (!notMatch) {
-							args.LD("checkincomment", ListItemsActivity.ParseLookupValue(value));
+							args.SetProperty("checkincomment", ListItemsActivity.ParseLookupValue(value));
 						} else {
 							notMatch = !field.Equals("CheckoutUser");
 							if (!notMatch) {
-								args.LD("checkedoutto", ListItemsActivity.ParseLookupValue(value));
+								args.SetProperty("checkedoutto", ListItemsActivity.ParseLookupValue(value));
 							}
 						}
 					}
@@ -93,7 +93,7 @@ internal class ListLinksActivity : ListItemsActivity, ConnectionCommandBase {
 			base.SetItemField(args, field, value);
 			bool notMatch = !field.Equals("URL");
 			if (!notMatch) {
-				args.LD("url", value);
+				args.SetProperty("url", value);
 			}
 		}
 	}
@@ -126,25 +126,25 @@ internal class ListPicturesActivity : ListItemsActivity, ConnectionCommandBase {
 			// webimageurl whenever it is present among the item fields.
 			bool notMatch = !field.Equals("EncodedAbsUrl");
 			if (!notMatch) {
-				args.LD("webimageurl", value);
+				args.SetProperty("webimageurl", value);
 			} else {
 				notMatch = !field.Equals("_SourceUrl");
 				if (!notMatch) {
-					args.LD("sourceurl", value);
+					args.SetProperty("sourceurl", value);
 				} else {
 					// As in the document list, size and check-in comment go through
 					// ParseLookupValue, while the file type and both URLs are passed on unchanged.
 					notMatch = !field.Equals("File_x0020_Size");
 					if (!notMatch) {
-						args.LD("filesize", ListItemsActivity.ParseLookupValue(value));
+						args.SetProperty("filesize", ListItemsActivity.ParseLookupValue(value));
 					} else {
 						notMatch = !field.Equals("File_x0020_Type");
 						if (!notMatch) {
-							args.LD("filetype", value);
+							args.SetProperty("filetype", value);
 						} else {
 							notMatch = !field.Equals("_CheckinComment");
 							if (!notMatch) {
-								args.LD("checkincomment", ListItemsActivity.ParseLookupValue(value));
+								args.SetProperty("checkincomment", ListItemsActivity.ParseLookupValue(value));
 							}
 						}
 					}
@@ -208,44 +208,44 @@ internal class ListFieldsActivity : ConnectionCommandBase, IParseListener {
 				bool notMatch = !StringHelper.EqualsIgnoreCase("TypeAsString", (string) entry.propertyNames.vS(index));
 				if (!notMatch) {
 					typeName = (string) entry.propertyValues.vS(index);
-					this.context.LD("type", (string) entry.propertyValues.vS(index));
+					this.context.SetProperty("type", (string) entry.propertyValues.vS(index));
 				} else {
 					notMatch = !StringHelper.EqualsIgnoreCase("MaxLength", (string) entry.propertyNames.vS(index));
 					if (!notMatch) {
-						this.context.LD("columnsize", (string) entry.propertyValues.vS(index));
+						this.context.SetProperty("columnsize", (string) entry.propertyValues.vS(index));
 					} else {
 						notMatch = !StringHelper.EqualsIgnoreCase("Title", (string) entry.propertyNames.vS(index));
 						if (!notMatch) {
-							this.context.LD("displayname", (string) entry.propertyValues.vS(index));
+							this.context.SetProperty("displayname", (string) entry.propertyValues.vS(index));
 						} else {
 							notMatch = !StringHelper.EqualsIgnoreCase("InternalName", (string) entry.propertyNames.vS(index));
 							if (!notMatch) {
 								string internalName = (string) entry.propertyValues.vS(index);
-								this.context.LD("name", internalName);
+								this.context.SetProperty("name", internalName);
 								// iskey is "true" only for the field whose internal name matches
 								// "id". Every other field gets "false".
 								notMatch = !StringHelper.EqualsIgnoreCase("id", internalName);
 								if (!notMatch) {
-									this.context.LD("iskey", "true");
+									this.context.SetProperty("iskey", "true");
 								} else {
-									this.context.LD("iskey", "false");
+									this.context.SetProperty("iskey", "false");
 								}
 							} else {
 								notMatch = !StringHelper.EqualsIgnoreCase("Required", (string) entry.propertyNames.vS(index));
 								if (!notMatch) {
-									this.context.LD("isrequired", (string) entry.propertyValues.vS(index));
+									this.context.SetProperty("isrequired", (string) entry.propertyValues.vS(index));
 								} else {
 									notMatch = !StringHelper.EqualsIgnoreCase("Hidden", (string) entry.propertyNames.vS(index));
 									if (!notMatch) {
-										this.context.LD("hidden", (string) entry.propertyValues.vS(index));
+										this.context.SetProperty("hidden", (string) entry.propertyValues.vS(index));
 									} else {
 										notMatch = !StringHelper.EqualsIgnoreCase("ReadOnlyField", (string) entry.propertyNames.vS(index));
 										if (!notMatch) {
-											this.context.LD("readonly", (string) entry.propertyValues.vS(index));
+											this.context.SetProperty("readonly", (string) entry.propertyValues.vS(index));
 										} else {
 											notMatch = !StringHelper.EqualsIgnoreCase("FromBaseType", (string) entry.propertyNames.vS(index));
 											if (!notMatch) {
-												this.context.LD("frombasetype", (string) entry.propertyValues.vS(index));
+												this.context.SetProperty("frombasetype", (string) entry.propertyValues.vS(index));
 											} else {
 												notMatch = !StringHelper.EqualsIgnoreCase("SspId", (string) entry.propertyNames.vS(index));
 												if (!notMatch) {
@@ -280,16 +280,16 @@ internal class ListFieldsActivity : ConnectionCommandBase, IParseListener {
 			// entry stays null.
 			bool notSpecialType = !StringHelper.EqualsIgnoreCase(typeName, "TaxonomyFieldType");
 			if (!notSpecialType) {
-				this.context.LD("termstoreid", termStoreId);
-				this.context.LD("termsetid", termSetId);
-				this.context.LD("anchorid", anchorId);
+				this.context.SetProperty("termstoreid", termStoreId);
+				this.context.SetProperty("termsetid", termSetId);
+				this.context.SetProperty("anchorid", anchorId);
 			} else {
 				// For a Calculated field the type written earlier is written again with the name
 				// of its result type appended, in the form "Calculated(name)". The name comes from
 				// FieldTypeNames.
 				notSpecialType = !StringHelper.EqualsIgnoreCase(typeName, "Calculated");
 				if (!notSpecialType) {
-					this.context.LD("type", String.Concat(typeName, "(", FieldTypeNames.GetFieldTypeName(StringHelper.ToInt(outputType, 2)), ")"));
+					this.context.SetProperty("type", String.Concat(typeName, "(", FieldTypeNames.GetFieldTypeName(StringHelper.ToInt(outputType, 2)), ")"));
 				}
 			}
 			// PushResult runs once per field entry, after all of its properties have been handled.
@@ -354,18 +354,18 @@ internal class ListPermissionsActivity : ConnectionCommandBase, IParseListener {
 				object value = entry.propertyValues.vS(index);
 				bool notMatch = !StringHelper.EqualsIgnoreCase("principalid", name);
 				if (!notMatch) {
-					this.context.LD("principalid", (string) value);
+					this.context.SetProperty("principalid", (string) value);
 				} else {
 					notMatch = !StringHelper.EqualsIgnoreCase("member", name);
 					if (!notMatch) {
 						// The member and roledefinitionbindings values are cast to ParsedEntry,
 						// and only their editUri is kept. If the value is not a ParsedEntry, the
 						// cast throws InvalidCastException.
-						this.context.LD("memberdeferred", ((ParsedEntry) value).editUri);
+						this.context.SetProperty("memberdeferred", ((ParsedEntry) value).editUri);
 					} else {
 						notMatch = !StringHelper.EqualsIgnoreCase("roledefinitionbindings", name);
 						if (!notMatch) {
-							this.context.LD("roledefinitionbindingsdeferred", ((ParsedEntry) value).editUri);
+							this.context.SetProperty("roledefinitionbindingsdeferred", ((ParsedEntry) value).editUri);
 						}
 					}
 				}

@@ -27,12 +27,12 @@ internal class ListFileVersions : ConnectionCommandBase,IJsonFieldWriter {
         // Each version becomes one row, keyed by the file name plus the version id, e.g. "a.docx
         // version: 2.0".
         for(int i=0;i < batch.b();i++) {
-          args.LD("comments",batch.Jb(i));
-          args.LD("createby",batch.Ji(i));
-          args.LD("date",batch.JY(i));
-          args.LD("size",""+batch.Jc(i));
-          args.LD("url",batch.JN(i));
-          args.LD("version",batch.JW(i));
+          args.SetProperty("comments",batch.Jb(i));
+          args.SetProperty("createby",batch.Ji(i));
+          args.SetProperty("date",batch.JY(i));
+          args.SetProperty("size",""+batch.Jc(i));
+          args.SetProperty("url",batch.JN(i));
+          args.SetProperty("version",batch.JW(i));
           args.Lv(fileName+" version: "+batch.JW(i),null);
         }
       } catch (Exception e) {

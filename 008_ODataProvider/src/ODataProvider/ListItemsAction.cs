@@ -87,13 +87,13 @@ namespace ODataProvider
                                 name = name.Substring(4);
                             }
 
-                            args.LD(name, writer.N(i));
+                            args.SetProperty(name, writer.N(i));
 
                             if (name.ToLower().Equals("contenttype"))
                             {
                                 // The item counts as a folder when its content type is "Folder",
                                 // in any case.
-                                args.LD("isfolder", "" + writer.N(i).ToLower().Equals("folder"));
+                                args.SetProperty("isfolder", "" + writer.N(i).ToLower().Equals("folder"));
                             }
                         }
                     }

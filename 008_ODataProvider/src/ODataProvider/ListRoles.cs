@@ -64,12 +64,12 @@ internal class ListRoles : ConnectionCommandBase, IDirectoryListener {
   } // GetDescription
 
   private void WriteRole(RoleInfo role) {
-    context.LD("ishidden",""+role.isHidden);
-    context.LD("description",role.description);
-    context.LD("id",role.id);
-    context.LD("name",role.name);
-    context.LD("roletype",role.roleType);
-    context.LD("permissions",""+role.permissions);
+    context.SetProperty("ishidden",""+role.isHidden);
+    context.SetProperty("description",role.description);
+    context.SetProperty("id",role.id);
+    context.SetProperty("name",role.name);
+    context.SetProperty("roletype",role.roleType);
+    context.SetProperty("permissions",""+role.permissions);
     context.PushResult();
   } // WriteRole
 

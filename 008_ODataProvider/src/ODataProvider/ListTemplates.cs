@@ -80,8 +80,8 @@ internal class ListTemplates : ConnectionCommandBase,IJsonBulkWriter {
     if (template == null) {
       return;
     }
-    context.LD("template",template.name);
-    context.LD("description",template.description);
+    context.SetProperty("template",template.name);
+    context.SetProperty("description",template.description);
     // The row is finished with Lv, keyed by the template name, rather than with PushResult.
     context.Lv(template.name,template.description);
   } // WriteTemplate

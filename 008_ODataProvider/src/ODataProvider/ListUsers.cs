@@ -64,14 +64,14 @@ internal class ListUsers : ConnectionCommandBase, IDirectoryListener {
   /// Boolean fields are written as their string form, e.g. "True" or "False".
   /// </summary>
   void WriteUser(UserInfo user) {
-    context.LD("id",user.id);
-    context.LD("name",user.name);
-    context.LD("email",user.email);
-    context.LD("loginname",user.loginName);
-    context.LD("notes",user.notes);
-    context.LD("securityid",user.securityId);
-    context.LD("isindomaingroup",""+user.isDomainGroup);
-    context.LD("issiteadmin",""+user.isSiteAdmin);
+    context.SetProperty("id",user.id);
+    context.SetProperty("name",user.name);
+    context.SetProperty("email",user.email);
+    context.SetProperty("loginname",user.loginName);
+    context.SetProperty("notes",user.notes);
+    context.SetProperty("securityid",user.securityId);
+    context.SetProperty("isindomaingroup",""+user.isDomainGroup);
+    context.SetProperty("issiteadmin",""+user.isSiteAdmin);
     context.PushResult();
   } // WriteUser
 

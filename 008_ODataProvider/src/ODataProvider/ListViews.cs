@@ -39,13 +39,13 @@ internal class ListViews : ConnectionCommandBase,ListViewSink {
       for(int i=0;i < views.F();i++) {
         IOptionWriterBy view;
         view = (IOptionWriterBy)views.vJ(i);
-        args.LD("viewid",view.O());
-        args.LD("name",view.T());
-        args.LD("list",view.P());
-        args.LD("fields",view.l());
-        args.LD("isdefault",""+view.W());
-        args.LD("query",view.m());
-        args.LD("type",view.q());
+        args.SetProperty("viewid",view.O());
+        args.SetProperty("name",view.T());
+        args.SetProperty("list",view.P());
+        args.SetProperty("fields",view.l());
+        args.SetProperty("isdefault",""+view.W());
+        args.SetProperty("query",view.m());
+        args.SetProperty("type",view.q());
         args.PushResult();
       }
     } catch (Exception e) {

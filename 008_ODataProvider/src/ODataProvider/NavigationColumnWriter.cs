@@ -19,8 +19,8 @@ namespace ODataProvider
 			{
 				if (ODataProvider.StringHelper.ToBool(cols[i].GetExtraInfo("other:isnavigation"),false))
 				{
-					args.LD("name", cols[i].GetExtraInfo("other:internalcolumnname"));
-					args.LD("associatedtable", cols[i].GetExtraInfo("other:navgationreftable"));
+					args.SetProperty("name", cols[i].GetExtraInfo("other:internalcolumnname"));
+					args.SetProperty("associatedtable", cols[i].GetExtraInfo("other:navgationreftable"));
 					args.PushResult();
 				}
 			}

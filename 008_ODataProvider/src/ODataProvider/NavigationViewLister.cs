@@ -49,12 +49,12 @@ namespace ODataProvider {
             // Each navigation view is named Entity_Relation, for example Orders_Customer, and its
             // href is ServiceUrl + "Orders/Customer".
             string tableName = entity.Name + "_" + relation.SortName;
-            Context.LD("TableName", ODataRequestBuilder.TruncateToMaxLength(useSimpleNames ? StringHelper.bf(tableName) : tableName));
-            Context.LD("other:ParentIsSingle", entity.IsHidden.ToString());
-            Context.LD("other:TableRealName", tableName);
-            Context.LD("other:TableHref", ServiceUrl + entity.Name + "/" + relation.SortName);
-            Context.LD("other:TableKind", relation.IsSelected ? "navigation_set" : "navigation_single");
-            Context.LD("other:IsResourceURL", "false");
+            Context.SetProperty("TableName", ODataRequestBuilder.TruncateToMaxLength(useSimpleNames ? StringHelper.bf(tableName) : tableName));
+            Context.SetProperty("other:ParentIsSingle", entity.IsHidden.ToString());
+            Context.SetProperty("other:TableRealName", tableName);
+            Context.SetProperty("other:TableHref", ServiceUrl + entity.Name + "/" + relation.SortName);
+            Context.SetProperty("other:TableKind", relation.IsSelected ? "navigation_set" : "navigation_single");
+            Context.SetProperty("other:IsResourceURL", "false");
             Context.PushResult();
           }
         }

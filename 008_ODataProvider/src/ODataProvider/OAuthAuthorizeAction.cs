@@ -26,10 +26,10 @@ namespace ODataProvider
 
         public static void SaveTokens(CommandArguments args, OAuthContext oauth)
         {
-            args.LD("OAuthAccessToken", oauth.GetToken());
-            args.LD("OAuthRefreshToken", (string)oauth.GetParameters().r(
+            args.SetProperty("OAuthAccessToken", oauth.GetToken());
+            args.SetProperty("OAuthRefreshToken", (string)oauth.GetParameters().r(
                     "refresh_token"));
-            args.LD("ExpiresIn", (string)oauth.GetParameters().r("expires_in"));
+            args.SetProperty("ExpiresIn", (string)oauth.GetParameters().r("expires_in"));
 
             // The token outputs are emitted as a single row.
             args.PushResult();

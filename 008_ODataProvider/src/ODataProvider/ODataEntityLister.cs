@@ -73,7 +73,7 @@ namespace ODataProvider {
         } else {
           row.AI("TableName", ODataRequestBuilder.TruncateToMaxLength(title));
         }
-        Context.LD("other:TableRealName", name);
+        Context.SetProperty("other:TableRealName", name);
 
         string href = row.Dk("href");
         // When the row has no href, it is built from the base URL, which ends in a slash whenever
@@ -81,15 +81,15 @@ namespace ODataProvider {
         if (StringHelper.GD(href)) {
           href = entityBaseUrl + StringHelper.UrlEncode(name);
         }
-        Context.LD("other:TableHref", href);
-        Context.LD("other:TableKind", row.Dk("kind"));
-        Context.LD("other:ContentType", contentType);
+        Context.SetProperty("other:TableHref", href);
+        Context.SetProperty("other:TableKind", row.Dk("kind"));
+        Context.SetProperty("other:ContentType", contentType);
 
         if (allowResourceUrl && !StringHelper.GD(row.Dk("href")) && Connection.GetConnectionProperty("Url").Contains(row.Dk("href"))) {
-          Context.LD("other:IsResourceURL", "true");
-          Context.LD("Description", "The ResourceUrl table.");
+          Context.SetProperty("other:IsResourceURL", "true");
+          Context.SetProperty("Description", "The ResourceUrl table.");
         } else {
-          Context.LD("other:IsResourceURL", "false");
+          Context.SetProperty("other:IsResourceURL", "false");
         }
 
         seenNames.Add(name);

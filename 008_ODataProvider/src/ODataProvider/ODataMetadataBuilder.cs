@@ -491,60 +491,60 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 		// PopulateSchema.
 		if(ColumnRenames.ContainsKey(column.TableName))column.TableName=ColumnRenames.e(column.TableName);
 		// With ETags enabled, the Etag column is marked as allowed in WHERE.
-		if(UseETags&&StringHelper.EqualsIgnoreCase(column.Name,"etag"))Context.LD("other:IsValidInWhere","true");
-		Context.LD("ColumnName",ODataRequestBuilder.TruncateToMaxLength(column.Name));
-		Context.LD("IsKey",column.IsKey?"true":"false");
-		if(!column.IsNullable)Context.LD("IsNullable","false");
+		if(UseETags&&StringHelper.EqualsIgnoreCase(column.Name,"etag"))Context.SetProperty("other:IsValidInWhere","true");
+		Context.SetProperty("ColumnName",ODataRequestBuilder.TruncateToMaxLength(column.Name));
+		Context.SetProperty("IsKey",column.IsKey?"true":"false");
+		if(!column.IsNullable)Context.SetProperty("IsNullable","false");
 		// Collection columns are always reported as string, whatever their element type.
 		if(!column.IsCollection)
-		Context.LD("DataTypeName",ODataRequestBuilder.GetDataTypeLabel(column.DataType));
-		else Context.LD("DataTypeName","string");
-		Context.LD("IsReadOnly",column.IsReadonly?"true":"false");
-		Context.LD("ColumnSize",column.Size??"");
-		if(column.Position>0)Context.LD("NumericScale",""+(column.Position));
-		if(column.Index>0)Context.LD("NumericPrecision",""+(column.Index));
+		Context.SetProperty("DataTypeName",ODataRequestBuilder.GetDataTypeLabel(column.DataType));
+		else Context.SetProperty("DataTypeName","string");
+		Context.SetProperty("IsReadOnly",column.IsReadonly?"true":"false");
+		Context.SetProperty("ColumnSize",column.Size??"");
+		if(column.Position>0)Context.SetProperty("NumericScale",""+(column.Position));
+		if(column.Index>0)Context.SetProperty("NumericPrecision",""+(column.Index));
 		// Dynamic columns without a description receive the generic text, subject to the same
 		// NullDescriptions switch.
 		if(column.Description==null)column.Description=GetDescription("This field is dynamic and maps to the OData column with the same name.");
-		Context.LD("Description",column.Description);
-		Context.LD("References",column.Reference);
+		Context.SetProperty("Description",column.Description);
+		Context.SetProperty("References",column.Reference);
 		string tableName=ODataRequestBuilder.TruncateToMaxLength(column.TableName);
-		Context.LD("TableName",tableName);
-		Context.LD("required",column.IsRequired?"true":"false");
+		Context.SetProperty("TableName",tableName);
+		Context.SetProperty("required",column.IsRequired?"true":"false");
 		// Entity name and namespace are written only when the alias differs from the previously
 		// saved column. lastEntityAlias lives on the instance, so this carries across tables
 		// within one run.
 		if(!lastEntityAlias.Equals(column.Alias))
 		{
-			Context.LD("other:entityname",column.EntityName);
-			Context.LD("other:schemanamespace",column.SchemaNamespace);
+			Context.SetProperty("other:entityname",column.EntityName);
+			Context.SetProperty("other:schemanamespace",column.SchemaNamespace);
 			lastEntityAlias=column.Alias;
 		}
-		Context.LD("other:internalcolumnname",column.InternalColumnName);
-		Context.LD("other:internaldatatype",column.InternalDataType);
-		if(column.IsInternalKey)Context.LD("other:internalkey","true");
-		if(column.IsNavigation)Context.LD("other:isnavigation","true");
+		Context.SetProperty("other:internalcolumnname",column.InternalColumnName);
+		Context.SetProperty("other:internaldatatype",column.InternalDataType);
+		if(column.IsInternalKey)Context.SetProperty("other:internalkey","true");
+		if(column.IsNavigation)Context.SetProperty("other:isnavigation","true");
 		if(!StringHelper.GD(column.NavigationEntitySet))
-		Context.LD("other:navigationentityset",column.NavigationEntitySet);
+		Context.SetProperty("other:navigationentityset",column.NavigationEntitySet);
 		if(!StringHelper.GD(column.NavigationReferenceTable)) {
-			Context.LD("other:navgationreftable",column.NavigationReferenceTable);
-			Context.LD("other:childtable",column.NavigationReferenceTable);
+			Context.SetProperty("other:navgationreftable",column.NavigationReferenceTable);
+			Context.SetProperty("other:childtable",column.NavigationReferenceTable);
 		}
 		else if(!StringHelper.GD(column.NavigationEntitySet)) {
-			Context.LD("other:childtable","NOTEXPOSED");
+			Context.SetProperty("other:childtable","NOTEXPOSED");
 		}
 		// Written for any value other than "false", including the set names stored by
 		// CreateColumn.
 		if(!StringHelper.EqualsIgnoreCase(column.NavigationIsCollection,"false"))
-		Context.LD("other:naviscollection",column.NavigationIsCollection);
-		if(column.IsEnumeration)Context.LD("other:isenumeration","true");
-		if(column.IsCollection)Context.LD("other:iscollection","true");
-		if(column.IsPseudoColumn)Context.LD("ispseudocolumn","true");
-		if(column.L)Context.LD("other:reflectvalue","true");
+		Context.SetProperty("other:naviscollection",column.NavigationIsCollection);
+		if(column.IsEnumeration)Context.SetProperty("other:isenumeration","true");
+		if(column.IsCollection)Context.SetProperty("other:iscollection","true");
+		if(column.IsPseudoColumn)Context.SetProperty("ispseudocolumn","true");
+		if(column.L)Context.SetProperty("other:reflectvalue","true");
 		if(!StringHelper.GD(column.ParentEntitySet))
-		Context.LD("other:parententityset",column.ParentEntitySet);
+		Context.SetProperty("other:parententityset",column.ParentEntitySet);
 		if(!StringHelper.GD(column.Remarks))
-		Context.LD("other:navproperty",column.Remarks);
+		Context.SetProperty("other:navproperty",column.Remarks);
 		Context.PushResult();
 	}
 	private string GetDescription(string description) {

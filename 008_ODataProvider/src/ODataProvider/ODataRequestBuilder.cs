@@ -447,7 +447,7 @@ namespace ODataProvider {
 							}
 							string enumPrefix = this.GetEnumTypePrefix(dataType, columns.e(index));
 							string keyValue = ODataFormatter.ParseLiteral(dataType, keyParts[0], this.GetODataVersionNumber(), enumPrefix);
-							args.LD(StringHelper.DecodeXmlName(columns.i(index)), keyValue);
+							args.SetProperty(StringHelper.DecodeXmlName(columns.i(index)), keyValue);
 							break;
 						}
 					}
@@ -486,7 +486,7 @@ namespace ODataProvider {
 								string dataType = column.GetExtraInfo("other:internaldatatype");
 								string enumPrefix = this.GetEnumTypePrefix(dataType, column);
 								keyValue = ODataFormatter.ParseLiteral(dataType, keyValue, this.GetODataVersionNumber(), enumPrefix);
-								args.LD(StringHelper.DecodeXmlName(column.GetColumnName()), keyValue);
+								args.SetProperty(StringHelper.DecodeXmlName(column.GetColumnName()), keyValue);
 							}
 						}
 					}
@@ -615,12 +615,12 @@ namespace ODataProvider {
 				while ( keys.Dn() )
 				{
 					string key = (string) keys.DS();
-					this.Context.LD(key, extras.e(key));
+					this.Context.SetProperty(key, extras.e(key));
 				}
 				flag = StringHelper.GD(nextLink) || !hasMore;
 				if ( !flag )
 				{
-					this.Context.LD("rows@next", count + "|" + nextLink);
+					this.Context.SetProperty("rows@next", count + "|" + nextLink);
 				}
 			}
 			this.Context.PushResult();
@@ -1420,7 +1420,7 @@ namespace ODataProvider {
 			flag = results.Length <= 0;
 			if ( !flag )
 			{
-				this.Context.LD("@affectedrows", "1");
+				this.Context.SetProperty("@affectedrows", "1");
 				this.Context.PushResult();
 				this.WriteResponseMetadata(results[0], true, new StringDictionary<string, string>(), "", "", 1, false, 0, extras, new ValueList<string>());
 			}

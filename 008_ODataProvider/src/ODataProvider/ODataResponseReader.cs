@@ -177,11 +177,11 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
       jsonPagingHandler.WritePagingInfo();
       if (jsonPagingHandler.Position == 0) {
         if (!StringHelper.GD(jsonPagingHandler.NextPageLink)) {
-          base.Context.LD("meta:keeppaging", jsonPagingHandler.NextPageLink);
+          base.Context.SetProperty("meta:keeppaging", jsonPagingHandler.NextPageLink);
           base.Context.PushResult();
         } else {
           if (jsonPagingHandler.IsPageEnd() && !StringHelper.GD(base.Context.DL("top"))) {
-            base.Context.LD("meta:keeppaging", "cdataoffset");
+            base.Context.SetProperty("meta:keeppaging", "cdataoffset");
             base.Context.PushResult();
           }
         }
@@ -194,7 +194,7 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
       atomReader.WriteNextLink();
       // Paging is only carried on here when no entries were saved from this page.
       if (atomReader.SavedCount == 0 && !StringHelper.GD(atomReader.NextLink)) {
-        base.Context.LD("meta:keeppaging", atomReader.NextLink);
+        base.Context.SetProperty("meta:keeppaging", atomReader.NextLink);
         base.Context.PushResult();
       }
     }

@@ -277,7 +277,7 @@ namespace ODataProvider {
 						rlog.Reset();
 
 						sendRequest(orig_url, "", rText, rlog, "GET", false, "");
-						Context.LD("_odataserviceurl", orig_url);
+						Context.SetProperty("_odataserviceurl", orig_url);
 					} catch (Exception) {
 						//if we couldn't detect the service root we just take the original url that was specified and run with it.
 					}
@@ -287,7 +287,7 @@ namespace ODataProvider {
 
 			// A service-document row is emitted only when the reader buffered some feed text.
 			if (rlog.GetBuffer().Length > 0) {
-				Context.LD("_odatatablefeeddata", rlog.GetBuffer());
+				Context.SetProperty("_odatatablefeeddata", rlog.GetBuffer());
 				Context.PushResult();
 			}
 		}
@@ -365,14 +365,14 @@ namespace ODataProvider {
 			HttpRequestHandler bot = r.Context;
 
 			if (bot.GetResponseHeaders().ContainsKey("etag")) {
-				Context.LD("entry:entry_etag", (string)bot.GetResponseHeaders().r("etag"));
+				Context.SetProperty("entry:entry_etag", (string)bot.GetResponseHeaders().r("etag"));
 			}
 
 			// A 204 reply has no body, so the new entity's address comes only from the
 			// odata-entityid header when present.
 			if (bot.GetStatusCode() == 204) {
 				if (bot.GetResponseHeaders().ContainsKey("odata-entityid")) {
-					Context.LD("id", (string)bot.GetResponseHeaders().r("odata-entityid"));
+					Context.SetProperty("id", (string)bot.GetResponseHeaders().r("odata-entityid"));
 				}
 				Context.PushResult();
 			}
@@ -474,8 +474,8 @@ namespace ODataProvider {
 			}
 
 			//Else send the message to print the response columns.
-			Context.LD("success", "true");
-			Context.LD("id", Context.DL("id"));
+			Context.SetProperty("success", "true");
+			Context.SetProperty("id", Context.DL("id"));
 			Context.PushResult();
 		}
 		
@@ -615,7 +615,7 @@ namespace ODataProvider {
 				// With continue-on-error, a failed part becomes an "error_message" row; otherwise
 				// the first error throws and the rest are not processed.
 				if (!StringHelper.GD(cex) && continueOnError) {
-					Context.LD("error_message", cex);
+					Context.SetProperty("error_message", cex);
 					Context.PushResult();
 				} else {
 					if (!StringHelper.GD(cex)) {
@@ -624,7 +624,7 @@ namespace ODataProvider {
 					// An empty part body, or just a line break, means the operation succeeded with
 					// no content.
 					if (StringHelper.GD(response) || response.Equals("\r\n")) {
-						Context.LD("success", "true");
+						Context.SetProperty("success", "true");
 						Context.PushResult();
 					} else {
 						rlog.IsStreaming = true;

@@ -95,7 +95,7 @@ namespace ODataProvider
                                 ODataProvider.ConnectionOption vModel = names.e(function.Columns.K(0).Name);
                                 if (vModel.IsCollection && vModel.IsKey && vModel.Scopes.G() == 1)
                                 {
-                                    Context.LD("other:associatedtable", vModel.Scopes.Cy(0));
+                                    Context.SetProperty("other:associatedtable", vModel.Scopes.Cy(0));
                                 }
                             }
                             string method = null;
@@ -107,17 +107,17 @@ namespace ODataProvider
                             {
                                 method = function.IsSystem ? "POST" : "GET";
                             }
-                            Context.LD("", method);
-                            Context.LD("ProcedureName", function.Name);
-                            Context.LD("other:schemanamespace", schema.Namespace);
+                            Context.SetProperty("", method);
+                            Context.SetProperty("ProcedureName", function.Name);
+                            Context.SetProperty("other:schemanamespace", schema.Namespace);
                             if (returnsCollection)
                             {
-                                Context.LD("other:returnscollection", "true");
+                                Context.SetProperty("other:returnscollection", "true");
                             }
                             if (returnsComplexType)
                             {
-                                Context.LD("other:returnscomplextype", "true");
-                                Context.LD("", collectionProperty);
+                                Context.SetProperty("other:returnscomplextype", "true");
+                                Context.SetProperty("", collectionProperty);
                             }
                             if (ODataProvider.StringHelper.GD(Connection.GetConnectionProperty("_DetectedODataVersion")))
                             {

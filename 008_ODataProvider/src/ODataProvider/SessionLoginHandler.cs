@@ -26,7 +26,7 @@ namespace ODataProvider
 				cookies.vQ(cookies.X() > 0 ? "\r\n" : "").vQ(responseheaderkey + @"=" + ResponseHeaders.r(responseheaderkey));
 			}
 
-			sm.LD("cookies", cookies.ToString());
+			sm.SetProperty("cookies", cookies.ToString());
 			sm.PushResult();
 		}
 

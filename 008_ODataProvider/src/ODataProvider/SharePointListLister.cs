@@ -43,14 +43,14 @@ namespace ODataProvider {
     }
 
     private void AddListTable(CommandArguments args, string tableName, string href, string kind, string entity, string entityTypeName, string itemCount) {
-      args.LD("TableName", tableName);
-      args.LD("other:TableRealName", tableName);
-      args.LD("other:TableHref", href);
-      args.LD("other:TableKind", kind);
-      args.LD("entity", entity);
-      args.LD("other:entitytypename", entityTypeName);
-      args.LD("other:itemcount", itemCount);
-      args.LD("other:islist", "true");
+      args.SetProperty("TableName", tableName);
+      args.SetProperty("other:TableRealName", tableName);
+      args.SetProperty("other:TableHref", href);
+      args.SetProperty("other:TableKind", kind);
+      args.SetProperty("entity", entity);
+      args.SetProperty("other:entitytypename", entityTypeName);
+      args.SetProperty("other:itemcount", itemCount);
+      args.SetProperty("other:islist", "true");
       args.PushResult();
     }
 

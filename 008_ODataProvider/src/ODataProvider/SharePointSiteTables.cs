@@ -16,11 +16,11 @@ namespace ODataProvider {
     }
 
     private void AddTable(CommandArguments args, string tableName, string href, string kind, string entity) {
-      args.LD("TableName", tableName);
-      args.LD("other:TableRealName", tableName);
-      args.LD("other:TableHref", href);
-      args.LD("other:TableKind", kind);
-      args.LD("entity", entity);
+      args.SetProperty("TableName", tableName);
+      args.SetProperty("other:TableRealName", tableName);
+      args.SetProperty("other:TableHref", href);
+      args.SetProperty("other:TableKind", kind);
+      args.SetProperty("entity", entity);
       args.PushResult();
     }
 

@@ -57,18 +57,18 @@ internal class ListGroupsActivity : ConnectionCommandBase, IDirectoryListener {
 			return info;
 		}
 		private void WriteGroup(GroupInfo group) {
-			context.LD("defaultlogin", group.DefaultLogin);
-			context.LD("description", group.Description);
-			context.LD("id", group.Id);
-			context.LD("name", group.Name);
-			context.LD("ownerlogin", group.OwnerLogin);
+			context.SetProperty("defaultlogin", group.DefaultLogin);
+			context.SetProperty("description", group.Description);
+			context.SetProperty("id", group.Id);
+			context.SetProperty("name", group.Name);
+			context.SetProperty("ownerlogin", group.OwnerLogin);
 			// Only an OwnerType of 0 is reported as "User". Every other value, including the
 			// default -1 of a GroupInfo whose type was never set, is reported as "Group".
 			bool isGroupOwner = !(group.OwnerType == 0);
 			if (!isGroupOwner) {
-				context.LD("ownertype", "User");
+				context.SetProperty("ownertype", "User");
 			} else {
-				context.LD("ownertype", "Group");
+				context.SetProperty("ownertype", "Group");
 			}
 			context.PushResult();
 		}
@@ -232,33 +232,33 @@ internal class ListSiteListsActivity : ConnectionCommandBase, IJsonBulkWriter {
 			if (!present) {
 				return ;
 			} else {
-				context.LD("title", info.Title);
-				context.LD("version", info.Version);
-				context.LD("url", info.Url);
+				context.SetProperty("title", info.Title);
+				context.SetProperty("version", info.Version);
+				context.SetProperty("url", info.Url);
 				// The URL is written a second time under "rss:link".
-				context.LD("rss:link", info.Url);
-				context.LD("description", info.Description);
-				context.LD("emailalias", info.EmailAlias);
-				context.LD("id", info.Id);
-				context.LD("imageurl", info.ImageUrl);
-				context.LD("itemcount", info.ItemCount);
-				context.LD("item_deleted", info.LastItemDeleted);
-				context.LD("item_modified", info.LastItemModified);
-				context.LD("sendtourl", info.SendToUrl);
-				context.LD("basetemplate", info.BaseTemplate);
-				context.LD("created", info.Created);
-				context.LD("allowdeletion", info.AllowDeletion);
-				context.LD("allowmultiresponses", info.AllowMultipleResponses);
-				context.LD("direction", info.Direction);
-				context.LD("enableassignedtoemail", info.EnableAssignedToEmail);
-				context.LD("enableattachments", info.EnableAttachments);
-				context.LD("enablemoderation", info.EnableModeration);
-				context.LD("enableversioning", info.EnableVersioning);
-				context.LD("hidden", info.Hidden);
-				context.LD("multipledatalist", info.MultipleDataList);
-				context.LD("ordered", info.Ordered);
-				context.LD("showuser", info.ShowUser);
-				context.LD("defaultviewurl", info.DefaultViewUrl);
+				context.SetProperty("rss:link", info.Url);
+				context.SetProperty("description", info.Description);
+				context.SetProperty("emailalias", info.EmailAlias);
+				context.SetProperty("id", info.Id);
+				context.SetProperty("imageurl", info.ImageUrl);
+				context.SetProperty("itemcount", info.ItemCount);
+				context.SetProperty("item_deleted", info.LastItemDeleted);
+				context.SetProperty("item_modified", info.LastItemModified);
+				context.SetProperty("sendtourl", info.SendToUrl);
+				context.SetProperty("basetemplate", info.BaseTemplate);
+				context.SetProperty("created", info.Created);
+				context.SetProperty("allowdeletion", info.AllowDeletion);
+				context.SetProperty("allowmultiresponses", info.AllowMultipleResponses);
+				context.SetProperty("direction", info.Direction);
+				context.SetProperty("enableassignedtoemail", info.EnableAssignedToEmail);
+				context.SetProperty("enableattachments", info.EnableAttachments);
+				context.SetProperty("enablemoderation", info.EnableModeration);
+				context.SetProperty("enableversioning", info.EnableVersioning);
+				context.SetProperty("hidden", info.Hidden);
+				context.SetProperty("multipledatalist", info.MultipleDataList);
+				context.SetProperty("ordered", info.Ordered);
+				context.SetProperty("showuser", info.ShowUser);
+				context.SetProperty("defaultviewurl", info.DefaultViewUrl);
 				// Lv receives the title and the description of each list after all of its named
 				// values have been set.
 				context.Lv(info.Title, info.Description);
@@ -376,14 +376,14 @@ internal class ObjectPermissionsActivity : ConnectionCommandBase, IPermissionCal
 				PermissionEntry entry;
 				while(enumerator.MoveNext()) {
 					entry = (ObjectPermissionsActivity.PermissionEntry) enumerator.Current;
-					this.context.LD("MemberID", entry.MemberId);
+					this.context.SetProperty("MemberID", entry.MemberId);
 					// The mask is written as decimal text, not in the hex form the schema
 					// describes. For example, 0x00000001 is written as "1". The two flags are
 					// written as "True" or "False".
-					this.context.LD("Mask", String.Concat(entry.Mask));
-					this.context.LD("MemberIsUser", String.Concat(entry.MemberIsUser));
-					this.context.LD("MemberGlobal", String.Concat(entry.MemberGlobal));
-					this.context.LD("RoleName", entry.RoleName);
+					this.context.SetProperty("Mask", String.Concat(entry.Mask));
+					this.context.SetProperty("MemberIsUser", String.Concat(entry.MemberIsUser));
+					this.context.SetProperty("MemberGlobal", String.Concat(entry.MemberGlobal));
+					this.context.SetProperty("RoleName", entry.RoleName);
 					this.context.PushResult();
 				}
 			}

@@ -563,7 +563,7 @@ namespace ODataProvider
             if (exception == null)
             {
                s2 = StringHelper.DecodeXmlEntities(s2);
-               this.Context.LD(s1, s2);
+               this.Context.SetProperty(s1, s2);
             }
          }
          catch (Exception ex)

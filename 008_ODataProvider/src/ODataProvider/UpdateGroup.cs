@@ -51,16 +51,16 @@ internal class UpdateGroup : ConnectionCommandBase {
     }
     // Outputs are read back from the batch after saving, so they reflect the server's result
     // rather than the inputs.
-    args.LD("defaultlogin",this.batch.l(0));
-    args.LD("description",this.batch.m(0));
+    args.SetProperty("defaultlogin",this.batch.l(0));
+    args.SetProperty("description",this.batch.m(0));
     // A null name is written as an empty string.
-    args.LD("name",this.batch.r(0)==null?"":this.batch.r(0));
-    args.LD("ownerlogin",this.batch.c(0));
+    args.SetProperty("name",this.batch.r(0)==null?"":this.batch.r(0));
+    args.SetProperty("ownerlogin",this.batch.c(0));
     // Owner type 0 is reported as User; any other value is reported as Group.
     if (0==this.batch.i(0)) {
-      args.LD("ownertype","User");
+      args.SetProperty("ownertype","User");
     }else {
-      args.LD("ownertype","Group");
+      args.SetProperty("ownertype","Group");
     }
     args.PushResult();
     SharePointConnectionBuilder.LogDiagnosticsPrefixed(args,this.batch);

@@ -95,7 +95,7 @@ namespace ODataProvider
 				// ClientException.
 				throw new ClientException(ex);
 			}
-			args.LD("result", "success");
+			args.SetProperty("result", "success");
 			args.PushResult();
 		}
 		public string GetDescription()

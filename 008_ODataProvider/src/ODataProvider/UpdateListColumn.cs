@@ -77,7 +77,7 @@ namespace ODataProvider
 			// passed through as given.
 			requestBuilder.nE(0, 2);
 			requestBuilder.Gs(listName);
-			args.LD("Result", "Success");
+			args.SetProperty("Result", "Success");
 			args.PushResult();
 		}
 		public string GetDescription()

@@ -122,13 +122,13 @@ namespace ODataProvider
 			// instead.
 			if (StringHelper.GD(args.DL("itemcount")))
 			{
-				args.LD("result", "true");
-				args.LD("@affectedrows", "1");
+				args.SetProperty("result", "true");
+				args.SetProperty("@affectedrows", "1");
 				args.Lv("Successfully updated items on " + args.DL("list"), null);
 			}
 			else
 			{
-				args.LD("soapresponse", request.Pe("SOAPResponse"));
+				args.SetProperty("soapresponse", request.Pe("SOAPResponse"));
 				args.PushResult();
 			}
 		}

@@ -47,9 +47,9 @@ namespace ODataProvider
 				throw new ClientException(ex);
 			}
 			// Outputs come from the values returned by the service, not from the inputs.
-			args.LD("name", request.pg(0));
-			args.LD("description", request.pD(0));
-			args.LD("permissions", "" + request.pa(0));
+			args.SetProperty("name", request.pg(0));
+			args.SetProperty("description", request.pD(0));
+			args.SetProperty("permissions", "" + request.pa(0));
 			args.PushResult();
 			// Diagnostics are logged after the outputs are published, so a logging failure cannot
 			// hide the outputs.

@@ -47,13 +47,13 @@ namespace ODataProvider
 				SharePointConnectionBuilder.LogDiagnosticsPrefixedWithException(args, request, ex);
 				throw new ClientException(ex);
 			}
-			args.LD("name", request.pE(0));
-			args.LD("loginname", request.pk(0));
+			args.SetProperty("name", request.pE(0));
+			args.SetProperty("loginname", request.pk(0));
 			// Email and notes may come back null, so they are published as empty strings instead.
-			args.LD("email", request.pH(0) ?? "");
-			args.LD("notes", request.pt(0) ?? "");
+			args.SetProperty("email", request.pH(0) ?? "");
+			args.SetProperty("notes", request.pt(0) ?? "");
 			// The group name is echoed from the input, not read from the service.
-			args.LD("groupname", args.DL("groupname") ?? "");
+			args.SetProperty("groupname", args.DL("groupname") ?? "");
 			args.PushResult();
 			SharePointConnectionBuilder.LogDiagnosticsPrefixed(args, request);
 		}

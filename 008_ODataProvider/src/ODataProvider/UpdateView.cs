@@ -32,16 +32,16 @@ namespace ODataProvider
 				// the exception is produced.
 				request.d();
 				SharePointConnectionBuilder.LogDiagnosticsBy(args, request);
-				args.LD("result", "true");
-				args.LD("viewid", request.O());
-				args.LD("name", request.T());
-				args.LD("list", request.P());
-				args.LD("fields", request.l());
+				args.SetProperty("result", "true");
+				args.SetProperty("viewid", request.O());
+				args.SetProperty("name", request.T());
+				args.SetProperty("list", request.P());
+				args.SetProperty("fields", request.l());
 				// The boolean is turned into text by string concatenation, giving "True" or
 				// "False".
-				args.LD("isdefault", "" + request.W());
-				args.LD("query", request.m());
-				args.LD("type", request.q());
+				args.SetProperty("isdefault", "" + request.W());
+				args.SetProperty("query", request.m());
+				args.SetProperty("type", request.q());
 				args.Lv("Successfully updated the view.", null);
 			}
 			catch (Exception ex)

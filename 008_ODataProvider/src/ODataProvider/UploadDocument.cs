@@ -51,7 +51,7 @@ namespace ODataProvider
 				}
 				request.JT(location.a);
 				SharePointConnectionBuilder.LogDiagnosticsBase(args, request);
-				args.LD("result", "true");
+				args.SetProperty("result", "true");
 				// The ID lookup runs only when ReturnID is exactly "true" as judged by the
 				// helper's comparison.
 				if (!StringHelper.GD(args.DL("ReturnID")) && StringHelper.EqualsIgnoreCase(args.DL("ReturnID"), "true"))
@@ -64,9 +64,9 @@ namespace ODataProvider
 						// The document name is published both under its own key and as FileRef.
 						if (StringHelper.EqualsIgnoreCase("document_name", key))
 						{
-							args.LD("FileRef", transferred.Dk(key));
+							args.SetProperty("FileRef", transferred.Dk(key));
 						}
-						args.LD(key, transferred.Dk(key));
+						args.SetProperty(key, transferred.Dk(key));
 					}
 					try
 					{
@@ -75,11 +75,11 @@ namespace ODataProvider
 						var itemLocation = SharePointConnectionBuilder.CreateItemLocation(args.DL("siteurl"), args.DL("list"), StringHelper.GD(args.DL("name")) ? location.a : args.DL("name"));
 						request.s(itemLocation.I);
 						request.sr(itemLocation.a);
-						args.LD("ID", request.sJ("/soap:Envelope/soap:Body/GetListItemsResponse/GetListItemsResult/listitems/rs:data/z:row[1]/@ows_ID"));
+						args.SetProperty("ID", request.sJ("/soap:Envelope/soap:Body/GetListItemsResponse/GetListItemsResult/listitems/rs:data/z:row[1]/@ows_ID"));
 					}
 					catch (Exception lookupError)
 					{
-						args.LD("ID", "");
+						args.SetProperty("ID", "");
 						SharePointConnectionBuilder.LogDiagnosticsBaseWithException(args, request, lookupError);
 					}
 					SharePointConnectionBuilder.LogDiagnosticsBase(args, request);
