@@ -3,7 +3,7 @@ using System;
 namespace ODataProvider
 {
 	/// <summary>
-	/// The language service of the script runtime (args.DQ("language.service")): the script's
+	/// The language service of the script runtime (args.GetService("language.service")): the script's
 	/// variables by name. Without a script interpreter the one variable the operations read is
 	/// "_connection", the settings of the connection the operation runs on; other names are the
 	/// items set in the context under that name, or null.

@@ -286,7 +286,7 @@ namespace ODataProvider
 		public void cloneandexpire() { this.PushResult(); }
 
 		/// <summary>The service of that name the operations are handed (file.service: file names from paths), or the object set under it.</summary>
-		public object DQ(string name)
+		public object GetService(string name)
 		{
 			object service = this.GetContextProperty(name);
 			if (service == null && string.Equals(name, "file.service", StringComparison.OrdinalIgnoreCase)) service = new FileService();
@@ -295,7 +295,7 @@ namespace ODataProvider
 		}
 
 		/// <summary>Pushes the output item as a row of the result with its message (the operations set its values first).</summary>
-		public void Lv(string text, object details)
+		public void PushResultWithMessage(string text, object details)
 		{
 			this.message = text;
 			this.PushResult();

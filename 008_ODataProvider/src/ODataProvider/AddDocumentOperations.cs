@@ -39,7 +39,7 @@ namespace ODataProvider{
 			flag = StringHelper.GD(name);
 			if (flag)
 			{
-				FileService cUm = (FileService)a.DQ("file.service");
+				FileService cUm = (FileService)a.GetService("file.service");
 				try
 				{
 					name = cUm.QC(text);
@@ -56,7 +56,7 @@ namespace ODataProvider{
 				enclosure.P(name, text2);
 				SharePointConnectionBuilder.LogDiagnosticsBase(a, enclosure);
 				a.SetProperty("result", "true");
-				a.Lv("Successfully added the document to document library " + a.DL("library"), null);
+				a.PushResultWithMessage("Successfully added the document to document library " + a.DL("library"), null);
 			}
 			catch (Exception ex3)
 			{
@@ -150,7 +150,7 @@ namespace ODataProvider{
 
 			SharePointConnectionBuilder.LogDiagnosticsBase(a, enclosure);
 			a.SetProperty("result", "true");
-			a.Lv("Successfully added the folder to document library " + a.DL("library"), null);
+			a.PushResultWithMessage("Successfully added the folder to document library " + a.DL("library"), null);
 		}
 
 		public string GetDescriptor()

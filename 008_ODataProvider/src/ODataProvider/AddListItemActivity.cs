@@ -84,7 +84,7 @@ args.PushResult();
 // 0.
 args.SetProperty("id",writer.G(0, "ows_ID"));
 args.SetProperty("result","true");
-args.Lv("Successfully added items to "+args.DL("list"),null);
+args.PushResultWithMessage("Successfully added items to "+args.DL("list"),null);
 }
 }
 public string GetDescription() {

@@ -34,7 +34,7 @@ args.SetProperty("fields",writer.l());
 args.SetProperty("isdefault",""+writer.W());
 args.SetProperty("query",writer.m());
 args.SetProperty("type",writer.q());
-args.Lv("Successfully added the view to list "+args.DL("list"),null);
+args.PushResultWithMessage("Successfully added the view to list "+args.DL("list"),null);
 }catch(System.Exception ex) {
 // A failure at any point, including while reading the reply, is logged and raised as a
 // ClientException.

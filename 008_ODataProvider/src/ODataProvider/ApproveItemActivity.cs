@@ -45,7 +45,7 @@ throw new ClientException(ex);
 }
 SharePointConnectionBuilder.LogDiagnostics(args,writer);
 args.SetProperty("result","true");
-args.Lv("Successfully performing approval item on "+args.DL("list"),null);
+args.PushResultWithMessage("Successfully performing approval item on "+args.DL("list"),null);
 }
 public string GetDescription() {
 return "<mirorel:info desc='Performing approval of an item/folder in a list on a SharePoint site.'>"

@@ -26,7 +26,7 @@ batch.s(location.I);
 // The check-in comes last, after the file and location are set, and carries the comment.
 batch.P(location.a,comment);
 args.SetProperty("result","true");
-args.Lv("Successfully added the document to document library "+args.DL("library"),null);
+args.PushResultWithMessage("Successfully added the document to document library "+args.DL("library"),null);
 }catch(System.Exception ex) {
 // Errors are wrapped in a ClientException without diagnostics logging.
 throw new ClientException(ex);

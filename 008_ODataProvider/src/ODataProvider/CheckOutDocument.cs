@@ -39,7 +39,7 @@ private CommandArguments context;
                 // result is set only after all three batch steps return. Any failure is rethrown
                 // as ClientException, so result stays unset.
                 args.SetProperty("result", "true");
-                args.Lv("Successfully check outs the document from document library " + args.DL("library"), null);
+                args.PushResultWithMessage("Successfully check outs the document from document library " + args.DL("library"), null);
             } catch (Exception ex) {
                 throw new ClientException(ex);
             }

@@ -119,7 +119,7 @@ namespace ODataProvider
                     SharePointConnectionBuilder.LogDiagnosticsBase(args, batch);
                 }
 
-                args.Lv("Successfully copied the document from document library " + args.DL("library") + " to new document library " + args.DL("newlibrary"), null);
+                args.PushResultWithMessage("Successfully copied the document from document library " + args.DL("library") + " to new document library " + args.DL("newlibrary"), null);
             }
             catch (Exception ex)
             {

@@ -68,7 +68,7 @@ SharePointConnectionBuilder.LogDiagnosticsGcWithException(args,writer,ex);
 throw new ClientException(ex);
 }
 args.SetProperty("result","true");
-args.Lv("Successfully created list "+args.DL("list"),null);
+args.PushResultWithMessage("Successfully created list "+args.DL("list"),null);
 }
 public string GetDescription() {
 return "<mirorel:info desc='Creates a list on a SharePoint site.'>"

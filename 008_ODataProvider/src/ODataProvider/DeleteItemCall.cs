@@ -49,7 +49,7 @@ namespace ODataProvider
 			SharePointConnectionBuilder.LogDiagnostics(args, request);
 			args.SetProperty("result", "true");
 			args.SetProperty("@affectedrows", "1");
-			args.Lv("Successfully deleted the item from " + args.DL("list"), null);
+			args.PushResultWithMessage("Successfully deleted the item from " + args.DL("list"), null);
 		}
 
 		public string GetDescription()

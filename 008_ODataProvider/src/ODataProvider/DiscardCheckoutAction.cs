@@ -35,7 +35,7 @@ namespace ODataProvider
                 batch.Ja(location.a);
                 // The result is set only after the discard returns without an exception.
                 args.SetProperty("result", "true");
-                args.Lv("Successfully discard check out the document in document library " + args.DL("library"), null);
+                args.PushResultWithMessage("Successfully discard check out the document in document library " + args.DL("library"), null);
             }
             catch (Exception e)
             {

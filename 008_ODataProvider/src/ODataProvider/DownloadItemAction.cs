@@ -34,7 +34,7 @@ namespace ODataProvider
                 SharePointConnectionBuilder.LogDiagnostics(args, writer);
 
                 args.SetProperty("result", "true");
-                args.Lv("Successfully download the document", null);
+                args.PushResultWithMessage("Successfully download the document", null);
             }
             catch (Exception e)
             {

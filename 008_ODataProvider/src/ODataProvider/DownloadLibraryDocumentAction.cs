@@ -44,7 +44,7 @@ namespace ODataProvider
                 SharePointConnectionBuilder.LogDiagnosticsBase(args, batch);
 
                 args.SetProperty("result", "true");
-                args.Lv("Successfully download the document from document library " + args.DL("library"), null);
+                args.PushResultWithMessage("Successfully download the document from document library " + args.DL("library"), null);
             }
             catch (Exception e)
             {

@@ -364,7 +364,7 @@ internal class HttpGetCommand:CertificateFilter, ConnectionCommandBase {
 		HttpSchema.AppendCookies(args,cookies);
 		HttpSchema.AppendHeaders(args,headers);
 		args.SetProperty("content",content);
-		args.Lv("Get "+args.DL("url"),content);
+		args.PushResultWithMessage("Get "+args.DL("url"),content);
 	}
 }
 internal class HttpPostCommand:CertificateFilter, ConnectionCommandBase {
@@ -526,7 +526,7 @@ internal class HttpPostCommand:CertificateFilter, ConnectionCommandBase {
 		HttpSchema.AppendCookies(args,cookies);
 		HttpSchema.AppendHeaders(args,headers);
 		args.SetProperty("content",content);
-		args.Lv(method+" to "+args.DL("url"),content);
+		args.PushResultWithMessage(method+" to "+args.DL("url"),content);
 	}
 	private static string GetContentType(string path)
 	{

@@ -74,7 +74,7 @@ namespace ODataProvider
                 context.SetProperty("filterable", "" + column.IsFilterable);
                 // The internal name is also pushed as the row text, which ends the output row for
                 // this column.
-                context.Lv(column.InternalName, "");
+                context.PushResultWithMessage(column.InternalName, "");
             }
             SharePointConnectionBuilder.LogDiagnosticsGc(args, writer);
         }

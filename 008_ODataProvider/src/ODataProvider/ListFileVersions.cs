@@ -33,7 +33,7 @@ internal class ListFileVersions : ConnectionCommandBase,IJsonFieldWriter {
           args.SetProperty("size",""+batch.Jc(i));
           args.SetProperty("url",batch.JN(i));
           args.SetProperty("version",batch.JW(i));
-          args.Lv(fileName+" version: "+batch.JW(i),null);
+          args.PushResultWithMessage(fileName+" version: "+batch.JW(i),null);
         }
       } catch (Exception e) {
         SharePointConnectionBuilder.LogDiagnosticsBaseWithException(args,batch,e);

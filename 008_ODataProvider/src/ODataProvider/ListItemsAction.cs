@@ -100,7 +100,7 @@ namespace ODataProvider
 
                     // fileName comes from the last WriteTriple call, so one row is emitted with
                     // the last item's file name.
-                    this.context.Lv(this.fileName, null);
+                    this.context.PushResultWithMessage(this.fileName, null);
                 }
             }
             catch (BatchException e)

@@ -82,8 +82,8 @@ internal class ListTemplates : ConnectionCommandBase,IJsonBulkWriter {
     }
     context.SetProperty("template",template.name);
     context.SetProperty("description",template.description);
-    // The row is finished with Lv, keyed by the template name, rather than with PushResult.
-    context.Lv(template.name,template.description);
+    // The row is finished with PushResultWithMessage, keyed by the template name, rather than with PushResult.
+    context.PushResultWithMessage(template.name,template.description);
   } // WriteTemplate
 
 } // ListTemplates

@@ -8,7 +8,7 @@ namespace ODataProvider
 
 		public static void CopySettings(CommandArguments args, BuilderState settings)
 		{
-			ScriptLanguageService languageService = (ScriptLanguageService)(args.DQ("language.service"));
+			ScriptLanguageService languageService = (ScriptLanguageService)(args.GetService("language.service"));
 			
 			BuilderState connection = languageService.Qv("_connection");
 		

@@ -259,9 +259,9 @@ internal class ListSiteListsActivity : ConnectionCommandBase, IJsonBulkWriter {
 				context.SetProperty("ordered", info.Ordered);
 				context.SetProperty("showuser", info.ShowUser);
 				context.SetProperty("defaultviewurl", info.DefaultViewUrl);
-				// Lv receives the title and the description of each list after all of its named
+				// PushResultWithMessage receives the title and the description of each list after all of its named
 				// values have been set.
-				context.Lv(info.Title, info.Description);
+				context.PushResultWithMessage(info.Title, info.Description);
 				return ;
 			}
 		}

@@ -124,7 +124,7 @@ namespace ODataProvider
 			{
 				args.SetProperty("result", "true");
 				args.SetProperty("@affectedrows", "1");
-				args.Lv("Successfully updated items on " + args.DL("list"), null);
+				args.PushResultWithMessage("Successfully updated items on " + args.DL("list"), null);
 			}
 			else
 			{

@@ -42,7 +42,7 @@ namespace ODataProvider
 				args.SetProperty("isdefault", "" + request.W());
 				args.SetProperty("query", request.m());
 				args.SetProperty("type", request.q());
-				args.Lv("Successfully updated the view.", null);
+				args.PushResultWithMessage("Successfully updated the view.", null);
 			}
 			catch (Exception ex)
 			{

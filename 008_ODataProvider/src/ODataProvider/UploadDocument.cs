@@ -24,7 +24,7 @@ namespace ODataProvider
 			// With no name given, the file service supplies one derived from the file path.
 			if (StringHelper.GD(location.a))
 			{
-				var fileService = (FileService)args.DQ("file.service");
+				var fileService = (FileService)args.GetService("file.service");
 				try
 				{
 					location.a = fileService.QC(file);
@@ -84,7 +84,7 @@ namespace ODataProvider
 					}
 					SharePointConnectionBuilder.LogDiagnosticsBase(args, request);
 				}
-				args.Lv("Successfully uploaded the document to document library " + args.DL("library"), null);
+				args.PushResultWithMessage("Successfully uploaded the document to document library " + args.DL("library"), null);
 			}
 			catch (Exception ex)
 			{
