@@ -889,8 +889,8 @@ namespace ODataProvider
 		public static int e(CommandArguments args, string name, string category)
 		{
 			int value;
-			if (!int.TryParse((args.DL(name) ?? "").Trim(), System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, out value))
-				throw new CompileException(category, "The input '" + name + "' must be an integer: " + args.DL(name));
+			if (!int.TryParse((args.GetVariable(name) ?? "").Trim(), System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, out value))
+				throw new CompileException(category, "The input '" + name + "' must be an integer: " + args.GetVariable(name));
 			return value;
 		}
 

@@ -114,8 +114,8 @@ namespace ODataProvider
 		/// <summary>Sets an output value of the operation's item.</summary>
 		public static void SetValue(this CommandArguments arguments, string name, string value) { arguments.SetProperty(name, value); }
 
-		/// <summary>The (first) input under the name (DL).</summary>
-		public static string GetValue(this CommandArguments arguments, string name) { return arguments.DL(name); }
+		/// <summary>The (first) input under the name.</summary>
+		public static string GetValue(this CommandArguments arguments, string name) { return arguments.GetVariable(name); }
 
 		/// <summary>The item of the inputs.</summary>
 		public static BuilderState GetValues(this CommandArguments arguments) { return arguments.GetVariables(); }

@@ -51,7 +51,7 @@ namespace ODataProvider
 		/// </summary>
 		public static void ApplyCertificateFilter(CommandArguments args, object listener)
 		{
-			string accepted = args == null ? null : args.DL("sslcert");
+			string accepted = args == null ? null : args.GetVariable("sslcert");
 			if (GD(accepted)) return;
 			System.Net.ServicePointManager.ServerCertificateValidationCallback = (sender, certificate, chain, errors) =>
 				CertificateFilter.AcceptsCertificate(args, certificate == null ? null : certificate.GetRawCertData(), errors == System.Net.Security.SslPolicyErrors.None);
@@ -80,7 +80,7 @@ namespace ODataProvider
 		/// </summary>
 		public static bool AcceptsCertificate(CommandArguments args, byte[] certificate, bool accepted)
 		{
-			return AcceptsCertificate(args == null ? null : args.DL("sslcert"), null, certificate, accepted);
+			return AcceptsCertificate(args == null ? null : args.GetVariable("sslcert"), null, certificate, accepted);
 		}
 
 		/// <summary>AcceptsCertificate under the name the list item listing (ListItemsActivity) calls.</summary>

@@ -172,7 +172,7 @@ namespace ODataProvider
 		/// </summary>
 		private static void ExecuteOperation(CommandArguments args)
 		{
-			string name = args.DL("operationname");
+			string name = args.GetVariable("operationname");
 			if (StringHelper.EqualsIgnoreCase(name, "GetOAuthAccessToken") || StringHelper.EqualsIgnoreCase(name, "GetOAuthAuthorizationURL") || StringHelper.EqualsIgnoreCase(name, "RefreshOAuthAccessToken"))
 			{
 				throw ErrorFactory2.Create("ExecutionException", "The procedure {0} signs in through Azure AD with the embedded client credentials, which are not decoded in this build.", name);

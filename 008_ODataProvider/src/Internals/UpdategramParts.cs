@@ -275,11 +275,8 @@ namespace ODataProvider
 		/// <summary>Arguments whose inputs are the item's values (several under a name by index).</summary>
 		public CommandArguments(BuilderState input) { this.input = input; }
 
-		/// <summary>The (first) input under the name, or null.</summary>
-		public string DL(string name) { return this.GetVariable(name); }
-
 		// The names the list item listing (ListItemsActivity) calls these by.
-		public string get(string name) { return this.DL(name); }
+		public string get(string name) { return this.GetVariable(name); }
 		public void put(string name, string value) { this.SetProperty(name, value); }
 		public int GetFieldCount(string name) { return this.GetVariableIndex(name); }
 		public string GetField(string name, int index) { return this.GetVariableAt(name, index); }

@@ -19,7 +19,7 @@ namespace ODataProvider{
 
 			try
 			{
-				enclosure.s(a.DL("library"));
+				enclosure.s(a.GetVariable("library"));
 			}
 			catch (Exception ex)
 			{
@@ -27,9 +27,9 @@ namespace ODataProvider{
 				throw new ClientException(ex);
 			}
 
-			string text = a.DL("file");
-			string name = a.DL("name");
-			string text2 = a.DL("comment");
+			string text = a.GetVariable("file");
+			string name = a.GetVariable("name");
+			string text2 = a.GetVariable("comment");
 			flag = StringHelper.GD(text);
 			if (flag)
 			{
@@ -56,7 +56,7 @@ namespace ODataProvider{
 				enclosure.P(name, text2);
 				SharePointConnectionBuilder.LogDiagnosticsBase(a, enclosure);
 				a.SetProperty("result", "true");
-				a.PushResultWithMessage("Successfully added the document to document library " + a.DL("library"), null);
+				a.PushResultWithMessage("Successfully added the document to document library " + a.GetVariable("library"), null);
 			}
 			catch (Exception ex3)
 			{
@@ -138,8 +138,8 @@ namespace ODataProvider{
 
 			try
 			{
-				enclosure.s(a.DL("library"));
-				string name = a.DL("name");
+				enclosure.s(a.GetVariable("library"));
+				string name = a.GetVariable("name");
 				enclosure.Jm(name);
 			}
 			catch (Exception ex)
@@ -150,7 +150,7 @@ namespace ODataProvider{
 
 			SharePointConnectionBuilder.LogDiagnosticsBase(a, enclosure);
 			a.SetProperty("result", "true");
-			a.PushResultWithMessage("Successfully added the folder to document library " + a.DL("library"), null);
+			a.PushResultWithMessage("Successfully added the folder to document library " + a.GetVariable("library"), null);
 		}
 
 		public string GetDescriptor()

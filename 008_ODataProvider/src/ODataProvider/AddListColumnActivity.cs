@@ -9,31 +9,31 @@ public void Execute(CommandArguments args) {
 context=args;
 IOptionWriterGc writer=new IOptionWriterGc(this);
 SharePointConnectionBuilder.WriteOptionsGc(args,writer);
-var listName=args.DL("list");
-var columnName=args.DL("ColumnName");
+var listName=args.GetVariable("list");
+var columnName=args.GetVariable("ColumnName");
 writer.Y();
 // The new column row is the last one, so its index is the count minus one.
 int row=writer.V()-1;
 writer.h(row, columnName);
 // With no DisplayName given, the internal column name is also used as the display name.
-writer.V(row, StringHelper.GD(args.DL("DisplayName"))?columnName:args.DL("DisplayName"));
-if(!StringHelper.GD(args.DL("DefaultValue")))writer.Y(row, args.DL("DefaultValue"));
-if(!StringHelper.GD(args.DL("ColumnType")))writer.a(row, SharePointConnectionBuilder.MapColumnType(args.DL("ColumnType")));
-if(!StringHelper.GD(args.DL("MaxLength"))) {
+writer.V(row, StringHelper.GD(args.GetVariable("DisplayName"))?columnName:args.GetVariable("DisplayName"));
+if(!StringHelper.GD(args.GetVariable("DefaultValue")))writer.Y(row, args.GetVariable("DefaultValue"));
+if(!StringHelper.GD(args.GetVariable("ColumnType")))writer.a(row, SharePointConnectionBuilder.MapColumnType(args.GetVariable("ColumnType")));
+if(!StringHelper.GD(args.GetVariable("MaxLength"))) {
 // A MaxLength that cannot be parsed falls back to 2000.
-var maxLength=StringHelper.ToInt(args.DL("MaxLength"),2000);
+var maxLength=StringHelper.ToInt(args.GetVariable("MaxLength"),2000);
 writer.q(row,maxLength);
 }
-if(!StringHelper.GD(args.DL("PrimaryKey"))) {
-var primaryKey=StringHelper.ToBool(args.DL("PrimaryKey"),false);
+if(!StringHelper.GD(args.GetVariable("PrimaryKey"))) {
+var primaryKey=StringHelper.ToBool(args.GetVariable("PrimaryKey"),false);
 writer.u(row,primaryKey);
 }
-if(!StringHelper.GD(args.DL("ReadOnly"))) {
-var readOnly=StringHelper.ToBool(args.DL("ReadOnly"),false);
+if(!StringHelper.GD(args.GetVariable("ReadOnly"))) {
+var readOnly=StringHelper.ToBool(args.GetVariable("ReadOnly"),false);
 writer.W(row,readOnly);
 }
-if(!StringHelper.GD(args.DL("Required"))) {
-var required=StringHelper.ToBool(args.DL("Required"),false);
+if(!StringHelper.GD(args.GetVariable("Required"))) {
+var required=StringHelper.ToBool(args.GetVariable("Required"),false);
 writer.G(row,required);
 }
 // Settings are applied to the row before the write, because the write sends the row as it stands.

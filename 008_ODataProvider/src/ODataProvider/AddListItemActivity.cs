@@ -15,10 +15,10 @@ StringHelper.ApplyCertificateFilter(args,null);
 writer.Pe("UsePlatformHTTPClient=true");
 }
 try {
-writer.X(args.DL("list"));
+writer.X(args.GetVariable("list"));
 // The option is passed only when the caller sets it, so an empty value leaves the server default
 // in place.
-if(!StringHelper.GD(args.DL("continueonerror")))writer.Pe("ContinueOnError="+args.DL("continueonerror"));
+if(!StringHelper.GD(args.GetVariable("continueonerror")))writer.Pe("ContinueOnError="+args.GetVariable("continueonerror"));
 }catch(Exception ex) {
 SharePointConnectionBuilder.LogDiagnosticsWithException(args,writer,ex);
 throw new ClientException(ex);
@@ -30,9 +30,9 @@ if(nameCount!=valueCount) {
 throw ErrorMessages.CreateError("SharePoint Exception","Your parameter names and values must contain the same number of entries.",new object[0]);
 }
 try {
-if(!StringHelper.GD(args.DL("subfolder")))writer.Pe("Subfolder="+args.DL("subfolder"));
-if(!StringHelper.GD(args.DL("itemcount"))) {
-var itemCount=StringHelper.ToInt(args.DL("itemcount"));
+if(!StringHelper.GD(args.GetVariable("subfolder")))writer.Pe("Subfolder="+args.GetVariable("subfolder"));
+if(!StringHelper.GD(args.GetVariable("itemcount"))) {
+var itemCount=StringHelper.ToInt(args.GetVariable("itemcount"));
 int row=0;
 // In bulk mode each row takes the same fieldname# columns; a row's value is read from the input
 // named after the field, at that row's index, with format# chosen by column.
@@ -70,11 +70,11 @@ writer.u();
 SharePointConnectionBuilder.LogDiagnosticsWithException(args,writer,ex);
 // In bulk mode error 909 is logged but not raised, so the remaining output is still produced; in
 // single mode every batch error is raised.
-if(StringHelper.GD(args.DL("itemcount"))||ex.G()!=909)
+if(StringHelper.GD(args.GetVariable("itemcount"))||ex.G()!=909)
 throw new ClientException(ex);
 }
 SharePointConnectionBuilder.LogDiagnostics(args,writer);
-if(!StringHelper.GD(args.DL("itemcount"))) {
+if(!StringHelper.GD(args.GetVariable("itemcount"))) {
 args.SetProperty("soapresponse",writer.Pe("SOAPResponse"));
 args.PushResult();
 }else {
@@ -84,7 +84,7 @@ args.PushResult();
 // 0.
 args.SetProperty("id",writer.G(0, "ows_ID"));
 args.SetProperty("result","true");
-args.PushResultWithMessage("Successfully added items to "+args.DL("list"),null);
+args.PushResultWithMessage("Successfully added items to "+args.GetVariable("list"),null);
 }
 }
 public string GetDescription() {

@@ -23,9 +23,9 @@ namespace ODataProvider{
 				enclosure.Pe("HttpCookies=" + text);
 			}
 
-			string text2 = (a.DL("list") == null) ? "" : a.DL("list");
-			string text3 = (a.DL("itemid") == null) ? "" : a.DL("itemid");
-			string text4 = (a.DL("file") == null) ? "" : a.DL("file").Replace("\\", "/");
+			string text2 = (a.GetVariable("list") == null) ? "" : a.GetVariable("list");
+			string text3 = (a.GetVariable("itemid") == null) ? "" : a.GetVariable("itemid");
+			string text4 = (a.GetVariable("file") == null) ? "" : a.GetVariable("file").Replace("\\", "/");
 			try
 			{
 				enclosure.X(text2);
@@ -43,7 +43,7 @@ namespace ODataProvider{
 				MetadataReader stateEnumeratorEnclosure = new MetadataReader();
 				stateEnumeratorEnclosure.SetValue(enclosure.Pe("SOAPResponse"));
 				stateEnumeratorEnclosure.SetStringValue("/soap:Envelope/soap:Body/AddAttachmentResponse/AddAttachmentResult/");
-				string text5 = a.DL("siteurl");
+				string text5 = a.GetVariable("siteurl");
 				flag = !StringHelper.GD(text5);
 				if (flag)
 				{

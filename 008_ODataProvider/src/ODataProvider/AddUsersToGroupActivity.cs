@@ -27,7 +27,7 @@ if(args.GetVariableIndex("notes")>index)batch.m(index,args.GetVariableAt("notes"
 index++;
 }
 // All users are sent to the group in a single request after the loop.
-batch.pf(args.DL("group"));
+batch.pf(args.GetVariable("group"));
 }catch(BatchException ex){
 SharePointConnectionBuilder.LogDiagnosticsPrefixedWithException(args,batch,ex);
 throw new ClientException(ex);
@@ -38,7 +38,7 @@ args.SetProperty("loginname",batch.pk(0));
 // A missing email or notes field is returned as an empty string rather than null.
 args.SetProperty("email",batch.pH(0)??"");
 args.SetProperty("notes",batch.pt(0)??"");
-args.SetProperty("group",args.DL("group")??"");
+args.SetProperty("group",args.GetVariable("group")??"");
 args.SetProperty("Result","True");
 args.PushResult();
 SharePointConnectionBuilder.LogDiagnosticsPrefixed(args,batch);

@@ -26,7 +26,7 @@ if(args.GetVariableIndex("notes")>index)this.batch.m(index,args.GetVariableAt("n
 index++;
 }
 // Users queued above are added to the role in one request.
-this.batch.pm(args.DL("role"));
+this.batch.pm(args.GetVariable("role"));
 }catch(BatchException ex){
 SharePointConnectionBuilder.LogDiagnosticsPrefixedWithException(args,batch,ex);
 throw new ClientException(ex);
@@ -37,7 +37,7 @@ args.SetProperty("loginname",this.batch.pk(0));
 // Null email or notes become empty strings in the output.
 args.SetProperty("email",this.batch.pH(0)??"");
 args.SetProperty("notes",this.batch.pt(0)??"");
-args.SetProperty("role",args.DL("role")??"");
+args.SetProperty("role",args.GetVariable("role")??"");
 args.SetProperty("Result","True");
 args.PushResult();
 SharePointConnectionBuilder.LogDiagnosticsPrefixed(args,batch);

@@ -14,13 +14,13 @@ StringHelper.ApplyCertificateFilter(args,null);
 writer.By("UsePlatformHTTPClient=true");
 }
 // All view settings are placed on the writer before the request is sent.
-writer.Bg(args.DL("list"));
-writer.Bk(args.DL("name"));
-writer.Bn(args.DL("fields"));
+writer.Bg(args.GetVariable("list"));
+writer.Bk(args.GetVariable("name"));
+writer.Bn(args.GetVariable("fields"));
 // A missing or unparsable isdefault is treated as false.
-writer.Bt(StringHelper.ToBool(args.DL("isdefault"),false));
-writer.BM(args.DL("query"));
-writer.Bo(args.DL("type"));
+writer.Bt(StringHelper.ToBool(args.GetVariable("isdefault"),false));
+writer.BM(args.GetVariable("query"));
+writer.Bo(args.GetVariable("type"));
 try {
 // The outputs after this call come from the server reply, not from the inputs, so they show the
 // stored values.
@@ -34,7 +34,7 @@ args.SetProperty("fields",writer.l());
 args.SetProperty("isdefault",""+writer.W());
 args.SetProperty("query",writer.m());
 args.SetProperty("type",writer.q());
-args.PushResultWithMessage("Successfully added the view to list "+args.DL("list"),null);
+args.PushResultWithMessage("Successfully added the view to list "+args.GetVariable("list"),null);
 }catch(System.Exception ex) {
 // A failure at any point, including while reading the reply, is logged and raised as a
 // ClientException.

@@ -13,7 +13,7 @@ if(StringHelper.IsGoogleAppEngine()){
 StringHelper.ApplyCertificateFilter(args,null);
 writer.Pe("UsePlatformHTTPClient=true");
 }
-writer.X(args.DL("list"));
+writer.X(args.GetVariable("list"));
 // Moderation mode is switched on before the row is built.
 writer.Pe("Moderate=True");
 try {
@@ -23,9 +23,9 @@ var row= writer.q()-1;
 writer.c(row,3);
 writer.m(row, 0);
 writer.e(row, "ID");
-writer.i(row, args.DL("itemid"));
+writer.i(row, args.GetVariable("itemid"));
 // The status is compared in lower case, so any casing of approved, rejected or pending works.
-var status=args.DL("status").ToLower();
+var status=args.GetVariable("status").ToLower();
 writer.m(row, 1);
 writer.e(row, "_ModerationStatus");
 // Approved is sent as 0, rejected as 1 and pending as 2; any other status leaves the status field
@@ -34,7 +34,7 @@ if(status.Equals("approved"))writer.i(row, "0");
 else if(status.Equals("rejected"))writer.i(row, "1");
 else if(status.Equals("pending"))writer.i(row, "2");
 // A missing comment becomes an empty string before it is passed on.
-var comments=StringHelper.EscapeXml(StringHelper.IfEmpty(args.DL("comments"),""));
+var comments=StringHelper.EscapeXml(StringHelper.IfEmpty(args.GetVariable("comments"),""));
 writer.m(row, 2);
 writer.e(row, "_ModerationComments");
 writer.i(row, comments);
@@ -45,7 +45,7 @@ throw new ClientException(ex);
 }
 SharePointConnectionBuilder.LogDiagnostics(args,writer);
 args.SetProperty("result","true");
-args.PushResultWithMessage("Successfully performing approval item on "+args.DL("list"),null);
+args.PushResultWithMessage("Successfully performing approval item on "+args.GetVariable("list"),null);
 }
 public string GetDescription() {
 return "<mirorel:info desc='Performing approval of an item/folder in a list on a SharePoint site.'>"

@@ -46,7 +46,7 @@ namespace ODataProvider
         public void Execute(CommandArguments args)
         {
             OAuthContext oauth = OAuthContext.CreateFromSettings(args);
-            string authmode = StringHelper.IfEmpty(args.DL("authmode"), "Web").ToUpper();
+            string authmode = StringHelper.IfEmpty(args.GetVariable("authmode"), "Web").ToUpper();
             if (authmode.Equals("APP"))
             {
                 if (HasHttpContext())

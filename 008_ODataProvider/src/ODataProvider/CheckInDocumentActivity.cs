@@ -13,11 +13,11 @@ if(StringHelper.IsGoogleAppEngine()){
 StringHelper.ApplyCertificateFilter(args,null);
 batch.JP("UsePlatformHTTPClient=true");
 }
-var comment=args.DL("comment");
-var localFile=args.DL("localFile");
+var comment=args.GetVariable("comment");
+var localFile=args.GetVariable("localFile");
 // The site URL, library and remote file name are combined into one location whose parts are passed
 // to the calls below.
-var location=SharePointConnectionBuilder.CreateItemLocation(args.DL("siteURL"),args.DL("library"),args.DL("remotefile"));
+var location=SharePointConnectionBuilder.CreateItemLocation(args.GetVariable("siteURL"),args.GetVariable("library"),args.GetVariable("remotefile"));
 try {
 // A local file is uploaded only when a path is given; without one, just the check-in is sent.
 if(!StringHelper.GD(localFile))batch.N(localFile);
@@ -26,7 +26,7 @@ batch.s(location.I);
 // The check-in comes last, after the file and location are set, and carries the comment.
 batch.P(location.a,comment);
 args.SetProperty("result","true");
-args.PushResultWithMessage("Successfully added the document to document library "+args.DL("library"),null);
+args.PushResultWithMessage("Successfully added the document to document library "+args.GetVariable("library"),null);
 }catch(System.Exception ex) {
 // Errors are wrapped in a ClientException without diagnostics logging.
 throw new ClientException(ex);

@@ -29,7 +29,7 @@ private CommandArguments context;
                 batch.JP("UsePlatformHTTPClient=true");
             }
 
-            DocumentLocation location = SharePointConnectionBuilder.CreateItemLocation(args.DL("siteURL"), args.DL("library"), args.DL("remotefile"));
+            DocumentLocation location = SharePointConnectionBuilder.CreateItemLocation(args.GetVariable("siteURL"), args.GetVariable("library"), args.GetVariable("remotefile"));
 
             try{
                 batch.Js(location.q);
@@ -39,7 +39,7 @@ private CommandArguments context;
                 // result is set only after all three batch steps return. Any failure is rethrown
                 // as ClientException, so result stays unset.
                 args.SetProperty("result", "true");
-                args.PushResultWithMessage("Successfully check outs the document from document library " + args.DL("library"), null);
+                args.PushResultWithMessage("Successfully check outs the document from document library " + args.GetVariable("library"), null);
             } catch (Exception ex) {
                 throw new ClientException(ex);
             }

@@ -25,14 +25,14 @@ namespace ODataProvider
                 throw ErrorMessages.CreateError("SharePointException", "This operation is not supported in the GAE platform.", new object[0]);
             try
             {
-                var siteUrl = args.DL("siteurl");
-                var file_name = args.DL("documentname");
+                var siteUrl = args.GetVariable("siteurl");
+                var file_name = args.GetVariable("documentname");
                 // If newdocumentname is empty by StringHelper.GD, the copy keeps the source
                 // document's name.
-                var new_file_name = StringHelper.GD(args.DL("newdocumentname")) ? file_name : args.DL("newdocumentname");
+                var new_file_name = StringHelper.GD(args.GetVariable("newdocumentname")) ? file_name : args.GetVariable("newdocumentname");
 
-                var source = SharePointConnectionBuilder.CreateItemLocation(siteUrl, args.DL("library"), file_name);
-                var target = SharePointConnectionBuilder.CreateItemLocation(siteUrl, args.DL("newlibrary"), new_file_name);
+                var source = SharePointConnectionBuilder.CreateItemLocation(siteUrl, args.GetVariable("library"), file_name);
+                var target = SharePointConnectionBuilder.CreateItemLocation(siteUrl, args.GetVariable("newlibrary"), new_file_name);
 
                 // The untrimmed source path is kept because the ID lookup below builds its
                 // location from it, not from the trimmed one.
@@ -84,7 +84,7 @@ namespace ODataProvider
 
                 // Both checks must pass: ReturnID must be non-empty and must equal "true" by
                 // StringHelper.EqualsIgnoreCase. Otherwise no item fields or ID are returned.
-                if (!StringHelper.GD(args.DL("ReturnID")) && StringHelper.EqualsIgnoreCase(args.DL("ReturnID"), "true"))
+                if (!StringHelper.GD(args.GetVariable("ReturnID")) && StringHelper.EqualsIgnoreCase(args.GetVariable("ReturnID"), "true"))
                 {
                     BuilderState parser = SharePointConnectionBuilder.RunRequest(context, batch.JP("TransferredData"));
                     string[] dataKeys = parser.Dw();
@@ -104,7 +104,7 @@ namespace ODataProvider
                     {
                         // A failure here does not fail the copy, which has already succeeded. ID
                         // is set to an empty string, the error is logged, and execution continues.
-                        var listLocation = SharePointConnectionBuilder.CreateItemLocation(source_base_path, args.DL("newlist"), new_file_name);
+                        var listLocation = SharePointConnectionBuilder.CreateItemLocation(source_base_path, args.GetVariable("newlist"), new_file_name);
                         batch.s(listLocation.I);
                         batch.sr(listLocation.a);
                         // Only the ows_ID attribute of the first matching row is taken. If several
@@ -119,7 +119,7 @@ namespace ODataProvider
                     SharePointConnectionBuilder.LogDiagnosticsBase(args, batch);
                 }
 
-                args.PushResultWithMessage("Successfully copied the document from document library " + args.DL("library") + " to new document library " + args.DL("newlibrary"), null);
+                args.PushResultWithMessage("Successfully copied the document from document library " + args.GetVariable("library") + " to new document library " + args.GetVariable("newlibrary"), null);
             }
             catch (Exception ex)
             {

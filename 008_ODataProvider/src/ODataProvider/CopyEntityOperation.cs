@@ -10,7 +10,7 @@ namespace ODataProvider
         {
             this.helper = new ODataService(args);
             this.ApplyCommonSettings(args);
-            this.helper.AddLink(args.DL("sourceid"), args.DL("destinationid"), args.DL("destinationentityset"));
+            this.helper.AddLink(args.GetVariable("sourceid"), args.GetVariable("destinationid"), args.GetVariable("destinationentityset"));
         }
 
         public String Describe()

@@ -13,54 +13,54 @@ if(StringHelper.IsGoogleAppEngine()){
 StringHelper.ApplyCertificateFilter(args,null);
 writer.Gc("UsePlatformHTTPClient=true");
 }
-var listName=args.DL("list");
+var listName=args.GetVariable("list");
 try {
 // The template name is mapped to its numeric id before the list is created, so an unknown name
 // fails here, before any property is set.
-writer.u(listName,args.DL("description"),BooleanParser.ParseLong(SharePointConnectionBuilder.GetListTemplateId(args.DL("template"))));
+writer.u(listName,args.GetVariable("description"),BooleanParser.ParseLong(SharePointConnectionBuilder.GetListTemplateId(args.GetVariable("template"))));
 SharePointConnectionBuilder.LogDiagnosticsGc(args, writer);
 // Each property is sent only when its input is non-empty, so unset inputs keep the server defaults
 // for the new list.
-if(!StringHelper.GD(args.DL("allowmultiresponses"))){
+if(!StringHelper.GD(args.GetVariable("allowmultiresponses"))){
 // Each update is logged right after it is sent, so the log shows how far the sequence got if a
 // later property fails.
-writer.m(listName,"AllowMultiResponses",args.DL("allowmultiresponses"));
+writer.m(listName,"AllowMultiResponses",args.GetVariable("allowmultiresponses"));
 SharePointConnectionBuilder.LogDiagnosticsGc(args, writer);
 }
-if(!StringHelper.GD(args.DL("direction"))){
-writer.m(listName,"Direction",args.DL("direction"));
+if(!StringHelper.GD(args.GetVariable("direction"))){
+writer.m(listName,"Direction",args.GetVariable("direction"));
 SharePointConnectionBuilder.LogDiagnosticsGc(args, writer);
 }
-if(!StringHelper.GD(args.DL("enableassignedtoemail"))){
-writer.m(listName,"EnableAssignedToEmail",args.DL("enableassignedtoemail"));
+if(!StringHelper.GD(args.GetVariable("enableassignedtoemail"))){
+writer.m(listName,"EnableAssignedToEmail",args.GetVariable("enableassignedtoemail"));
 SharePointConnectionBuilder.LogDiagnosticsGc(args, writer);
 }
-if(!StringHelper.GD(args.DL("enableattachments"))){
-writer.m(listName,"EnableAttachments",args.DL("enableattachments"));
+if(!StringHelper.GD(args.GetVariable("enableattachments"))){
+writer.m(listName,"EnableAttachments",args.GetVariable("enableattachments"));
 SharePointConnectionBuilder.LogDiagnosticsGc(args, writer);
 }
-if(!StringHelper.GD(args.DL("enablemoderation"))){
-writer.m(listName,"EnableModeration",args.DL("enablemoderation"));
+if(!StringHelper.GD(args.GetVariable("enablemoderation"))){
+writer.m(listName,"EnableModeration",args.GetVariable("enablemoderation"));
 SharePointConnectionBuilder.LogDiagnosticsGc(args, writer);
 }
-if(!StringHelper.GD(args.DL("enableversioning"))){
-writer.m(listName,"EnableVersioning",args.DL("enableversioning"));
+if(!StringHelper.GD(args.GetVariable("enableversioning"))){
+writer.m(listName,"EnableVersioning",args.GetVariable("enableversioning"));
 SharePointConnectionBuilder.LogDiagnosticsGc(args, writer);
 }
-if(!StringHelper.GD(args.DL("hidden"))){
-writer.m(listName,"Hidden",args.DL("hidden"));
+if(!StringHelper.GD(args.GetVariable("hidden"))){
+writer.m(listName,"Hidden",args.GetVariable("hidden"));
 SharePointConnectionBuilder.LogDiagnosticsGc(args, writer);
 }
-if(!StringHelper.GD(args.DL("multipledatalist"))){
-writer.m(listName,"MultipleDataList",args.DL("multipledatalist"));
+if(!StringHelper.GD(args.GetVariable("multipledatalist"))){
+writer.m(listName,"MultipleDataList",args.GetVariable("multipledatalist"));
 SharePointConnectionBuilder.LogDiagnosticsGc(args, writer);
 }
-if(!StringHelper.GD(args.DL("ordered"))){
-writer.m(listName,"Ordered",args.DL("ordered"));
+if(!StringHelper.GD(args.GetVariable("ordered"))){
+writer.m(listName,"Ordered",args.GetVariable("ordered"));
 SharePointConnectionBuilder.LogDiagnosticsGc(args, writer);
 }
-if(!StringHelper.GD(args.DL("showuser"))){
-writer.m(listName,"ShowUser",args.DL("showuser"));
+if(!StringHelper.GD(args.GetVariable("showuser"))){
+writer.m(listName,"ShowUser",args.GetVariable("showuser"));
 SharePointConnectionBuilder.LogDiagnosticsGc(args, writer);
 }
 }catch(System.Exception ex) {
@@ -68,7 +68,7 @@ SharePointConnectionBuilder.LogDiagnosticsGcWithException(args,writer,ex);
 throw new ClientException(ex);
 }
 args.SetProperty("result","true");
-args.PushResultWithMessage("Successfully created list "+args.DL("list"),null);
+args.PushResultWithMessage("Successfully created list "+args.GetVariable("list"),null);
 }
 public string GetDescription() {
 return "<mirorel:info desc='Creates a list on a SharePoint site.'>"

@@ -6,8 +6,8 @@ internal class CsrfTokenOperation : ODataRequestBuilder, ConnectionCommandBase, 
     string tokenHeaderLine = "";
     string token = "";
     string cookies = "";
-    string url = args.DL("url");
-    string tokenHeader = StringHelper.GD(args.DL("tokenheader")) ? "X-CSRF-Token" : args.DL("tokenheader");
+    string url = args.GetVariable("url");
+    string tokenHeader = StringHelper.GD(args.GetVariable("tokenheader")) ? "X-CSRF-Token" : args.GetVariable("tokenheader");
    
      ((ArgumentWrapper) args.GetVariables()).s(true);
      SharePointConnection2 connection = (SharePointConnection2) args.GetContextProperty("connection");

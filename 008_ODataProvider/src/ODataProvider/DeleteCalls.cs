@@ -36,7 +36,7 @@ namespace ODataProvider
 		/// <summary>The input, which must be given.</summary>
 		protected static string Required(CommandArguments args, string name)
 		{
-			string value = args.DL(name);
+			string value = args.GetVariable(name);
 			if (StringHelper.GD(value))
 			{
 				throw ErrorMessages.CreateError("SharePoint Exception", "The " + name + " input must be specified.", new object[0]);
@@ -140,7 +140,7 @@ namespace ODataProvider
 	{
 		protected override void Delete(CommandArguments args)
 		{
-			DocumentLocation location = SharePointConnectionBuilder.CreateItemLocation(args.DL("siteurl"), Required(args, "library"), args.DL("remotefile"));
+			DocumentLocation location = SharePointConnectionBuilder.CreateItemLocation(args.GetVariable("siteurl"), Required(args, "library"), args.GetVariable("remotefile"));
 			IOptionWriterPublic client = new IOptionWriterPublic(this);
 			SharePointConnectionBuilder.WriteOptionsPublic(args, client);
 			client.X(location.I);

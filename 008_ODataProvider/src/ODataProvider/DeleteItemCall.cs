@@ -20,24 +20,24 @@ namespace ODataProvider
 				StringHelper.ApplyCertificateFilter(args, null);
 				request.Pe("UsePlatformHTTPClient=true");
 			}
-			if (StringHelper.GD(args.DL("itemid")))
+			if (StringHelper.GD(args.GetVariable("itemid")))
 			{
 				throw ErrorMessages.CreateError("SharePoint Exception", "The ID of the item to delete must be specified.", new object[0]);
 			}
 			try
 			{
-				request.X(args.DL("list"));
+				request.X(args.GetVariable("list"));
 				request.V();
-				bool hasFileRef = !StringHelper.GD(args.DL("fileref"));
+				bool hasFileRef = !StringHelper.GD(args.GetVariable("fileref"));
 				request.c(0, hasFileRef ? 2 : 1);
 				request.m(0, 0);
 				request.e(0, "ID");
-				request.i(0, args.DL("itemid"));
+				request.i(0, args.GetVariable("itemid"));
 				if (hasFileRef)
 				{
 					request.m(0, 1);
 					request.e(0, "FileRef");
-					request.i(0, args.DL("fileref"));
+					request.i(0, args.GetVariable("fileref"));
 				}
 				request.M();
 			}
@@ -49,7 +49,7 @@ namespace ODataProvider
 			SharePointConnectionBuilder.LogDiagnostics(args, request);
 			args.SetProperty("result", "true");
 			args.SetProperty("@affectedrows", "1");
-			args.PushResultWithMessage("Successfully deleted the item from " + args.DL("list"), null);
+			args.PushResultWithMessage("Successfully deleted the item from " + args.GetVariable("list"), null);
 		}
 
 		public string GetDescription()

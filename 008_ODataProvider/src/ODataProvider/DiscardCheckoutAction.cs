@@ -25,7 +25,7 @@ namespace ODataProvider
             }
             // Splits the site URL, library and remote file into the parts the batch needs. The
             // input name is "siteURL" here, while the download command reads "siteurl".
-            DocumentLocation location = SharePointConnectionBuilder.CreateItemLocation(args.DL("siteURL"), args.DL("library"), args.DL("remotefile"));
+            DocumentLocation location = SharePointConnectionBuilder.CreateItemLocation(args.GetVariable("siteURL"), args.GetVariable("library"), args.GetVariable("remotefile"));
             try
             {
                 // The order matters: first the site, then the library, and the discard runs last
@@ -35,7 +35,7 @@ namespace ODataProvider
                 batch.Ja(location.a);
                 // The result is set only after the discard returns without an exception.
                 args.SetProperty("result", "true");
-                args.PushResultWithMessage("Successfully discard check out the document in document library " + args.DL("library"), null);
+                args.PushResultWithMessage("Successfully discard check out the document in document library " + args.GetVariable("library"), null);
             }
             catch (Exception e)
             {

@@ -444,7 +444,7 @@ public EventQueue ReadRecords(string d){
 			}
 			string[] x = DataSource != null ? DataSource.GetVariables().Do("rawxml#") : new string[0];
 			for(int v = 0; v < x.Length; v++){
-				this.AddAttributeValues((string)k.vJ(n), DataSource.DL(x[v]), true, v, q);
+				this.AddAttributeValues((string)k.vJ(n), DataSource.GetVariable(x[v]), true, v, q);
 			}
 			bool aa = this.attributeNames != null && this.attributeNames.Length != 0;
 			if(!aa){
@@ -818,7 +818,7 @@ public static NameValueStore LoadNodeTable(CommandArguments d, string[] g){
 		string[] p = d.GetVariables().Do(g[n]);
 		for(int q = 0; q < p.Length; q++){
 			string v = p[q];
-			string x = d.DL(v);
+			string x = d.GetVariable(v);
 			k.s(v, x);
 		}
 	}

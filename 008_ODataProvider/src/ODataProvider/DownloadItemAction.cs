@@ -22,8 +22,8 @@ namespace ODataProvider
                 throw ErrorMessages.CreateError("SharePoint Exception", "This operation is not supported in the GAE platform.", new object[0]);
             }
 
-            string localFile = args.DL("localfile");
-            string remoteFile = args.DL("remotefile");
+            string localFile = args.GetVariable("localfile");
+            string remoteFile = args.GetVariable("remotefile");
 
             try
             {

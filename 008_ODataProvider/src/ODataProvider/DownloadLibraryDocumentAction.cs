@@ -22,8 +22,8 @@ namespace ODataProvider
                 throw ErrorMessages.CreateError("SharePoint Exception", "This operation is not supported in the GAE platform.", new object[0]);
             }
 
-            string localFilePath = args.DL("localfile");
-            DocumentLocation location = SharePointConnectionBuilder.CreateItemLocation(args.DL("siteurl"), args.DL("library"), args.DL("remotefile"));
+            string localFilePath = args.GetVariable("localfile");
+            DocumentLocation location = SharePointConnectionBuilder.CreateItemLocation(args.GetVariable("siteurl"), args.GetVariable("library"), args.GetVariable("remotefile"));
             // A missing remote file is rejected before the request, so no empty path reaches the
             // server.
             if (StringHelper.GD(location.a))
@@ -44,7 +44,7 @@ namespace ODataProvider
                 SharePointConnectionBuilder.LogDiagnosticsBase(args, batch);
 
                 args.SetProperty("result", "true");
-                args.PushResultWithMessage("Successfully download the document from document library " + args.DL("library"), null);
+                args.PushResultWithMessage("Successfully download the document from document library " + args.GetVariable("library"), null);
             }
             catch (Exception e)
             {

@@ -10,7 +10,7 @@ namespace ODataProvider
         {
             this.helper = new ODataService(args);
             this.ApplyCommonSettings(args);
-            this.helper.LoadLinks(args.DL("sourceid"), args.DL("destinationentityset"));
+            this.helper.LoadLinks(args.GetVariable("sourceid"), args.GetVariable("destinationentityset"));
         }
 
         public String Describe()

@@ -9,7 +9,7 @@ internal class EntityNavigationOperation : ODataRequestBuilder, ConnectionComman
   }
 
   public void BuildNavigationRequest(CommandArguments args) {
-    string fromTable = Context.DL("fromtable");
+    string fromTable = Context.GetVariable("fromtable");
     EvdeFen.Sql.ColumnInfo[] columns = ColumnProvider.O(Connection, fromTable);
     string keyType = "";
     string tableUrl;
@@ -29,8 +29,8 @@ internal class EntityNavigationOperation : ODataRequestBuilder, ConnectionComman
       Connection.GetBoolProperty("ConvertToGMT", false);
     double version = GetODataVersionNumber();
     RequestData.AI("odataversion", (version + "").Replace(',', '.'));
-    RequestData.AI("sourceid", tableUrl + "(" + ODataFormatter.FormatLiteralOptions(keyType, args.DL("fromid"), version, "", convertToGmt, this.GetDateFormat(), GetDateTimeFormat(), this.GetDateTimeOffsetFormat(), "", true) + ")/");
-    RequestData.AI("destinationentityset", args.DL("navigationproperty"));
+    RequestData.AI("sourceid", tableUrl + "(" + ODataFormatter.FormatLiteralOptions(keyType, args.GetVariable("fromid"), version, "", convertToGmt, this.GetDateFormat(), GetDateTimeFormat(), this.GetDateTimeOffsetFormat(), "", true) + ")/");
+    RequestData.AI("destinationentityset", args.GetVariable("navigationproperty"));
     args.UE(new EntityLinkOperation(), RequestData, this);
   }
 

@@ -20,7 +20,7 @@ namespace ODataProvider {
       RequestData.AI("url", ServiceUrl + "_api");
 
       try {
-        string tablenameStr = args.DL("tablename");
+        string tablenameStr = args.GetVariable("tablename");
 
         // With no table name, every table and view is cached. A view with the same entity key as a
         // table is stored after it.

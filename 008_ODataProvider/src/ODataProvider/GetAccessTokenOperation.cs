@@ -53,7 +53,7 @@ namespace ODataProvider
                 oauth.SetOtherOptions("useBasicAuthToGetToken");
             }
 
-            string authmode = StringHelper.IfEmpty(args.DL("AuthMode"), "Web").ToUpper();
+            string authmode = StringHelper.IfEmpty(args.GetVariable("AuthMode"), "Web").ToUpper();
 
             if (authmode.Equals("APP") && !(TextHelper.EqualsIgnoreCase(style, "client")))
             {

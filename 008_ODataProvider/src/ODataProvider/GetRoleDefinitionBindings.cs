@@ -19,11 +19,11 @@ internal class GetRoleDefinitionBindings : ConnectionCommandBase,IParseListener 
     connector.Configure();
     // A deferred URL supplied by the caller is used as is, and the list, item and principal inputs
     // are then ignored.
-    url = args.DL("RoleDefinitionBindingsDeferred");
+    url = args.GetVariable("RoleDefinitionBindingsDeferred");
     if (StringHelper.GD(url)) {
-      listName = args.DL("listname");
-      itemId = args.DL("itemid");
-      principalId = args.DL("principalId");
+      listName = args.GetVariable("listname");
+      itemId = args.GetVariable("itemid");
+      principalId = args.GetVariable("principalId");
       if (StringHelper.GD(listName)) {
         throw ErrorMessages.CreateError("SharePointException","An list name must be specified.");
       }

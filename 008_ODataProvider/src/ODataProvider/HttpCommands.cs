@@ -337,13 +337,13 @@ internal class HttpGetCommand:CertificateFilter, ConnectionCommandBase {
 		}
 		N=args;
 		HttpRequest connection=HttpSchema.GetConnection(args);
-		string version=args.DL("version");
+		string version=args.GetVariable("version");
 		if(!StringHelper.GD(version)&&(version.Equals("1.0")||version.Equals("2.0")))
 		{
 		OAuthContext oauth=OAuthContext.CreateFromSettings(args);
 		connection.W("Authorization",OAuthFlow.BuildSignedUrl(oauth,"GET",connection.eY()));
 		}
-		string localFile=args.DL("localfile");
+		string localFile=args.GetVariable("localfile");
 		if(!StringHelper.GD(localFile))
 		{
 		connection.lW(args.DC(localFile));
@@ -364,7 +364,7 @@ internal class HttpGetCommand:CertificateFilter, ConnectionCommandBase {
 		HttpSchema.AppendCookies(args,cookies);
 		HttpSchema.AppendHeaders(args,headers);
 		args.SetProperty("content",content);
-		args.PushResultWithMessage("Get "+args.DL("url"),content);
+		args.PushResultWithMessage("Get "+args.GetVariable("url"),content);
 	}
 }
 internal class HttpPostCommand:CertificateFilter, ConnectionCommandBase {
@@ -378,7 +378,7 @@ internal class HttpPostCommand:CertificateFilter, ConnectionCommandBase {
 	}
 	protected override void ProcessRequest(CommandArguments args)
 	{
-		string method=args.DL("method");
+		string method=args.GetVariable("method");
 		if(StringHelper.EqualsIgnoreCase(method,"POST")&&StringHelper.IsGoogleAppEngine())
 		{
 		StringHelper.ApplyCertificateFilter(args,null);
@@ -386,13 +386,13 @@ internal class HttpPostCommand:CertificateFilter, ConnectionCommandBase {
 		N=args;
 		HttpRequest connection=HttpSchema.GetConnection(args);
 		HttpRequestHandler handler=new HttpRequestHandler(connection);
-		string postData=args.DL("postdata");
+		string postData=args.GetVariable("postdata");
 		if(StringHelper.GD(postData))
 		{
-		postData=args.DL("putdata");
+		postData=args.GetVariable("putdata");
 		}
-		string contentType=args.DL("contenttype");
-		string version=args.DL("version");
+		string contentType=args.GetVariable("contenttype");
+		string version=args.GetVariable("version");
 		CamlStringBuilder body=new CamlStringBuilder();
 		if(StringHelper.GD(postData))
 		{
@@ -404,7 +404,7 @@ internal class HttpPostCommand:CertificateFilter, ConnectionCommandBase {
 		{
 		throw new ClientException("Mismatch between the paramname and paramvalue parameters.");
 		}
-		bool formData=StringHelper.EqualsIgnoreCase(args.DL("formencoding"),"FORMDATA");
+		bool formData=StringHelper.EqualsIgnoreCase(args.GetVariable("formencoding"),"FORMDATA");
 		if(formData)
 		{
 		connection.lt("MULTIPARTFORMDATA");
@@ -526,7 +526,7 @@ internal class HttpPostCommand:CertificateFilter, ConnectionCommandBase {
 		HttpSchema.AppendCookies(args,cookies);
 		HttpSchema.AppendHeaders(args,headers);
 		args.SetProperty("content",content);
-		args.PushResultWithMessage(method+" to "+args.DL("url"),content);
+		args.PushResultWithMessage(method+" to "+args.GetVariable("url"),content);
 	}
 	private static string GetContentType(string path)
 	{

@@ -12,7 +12,7 @@ namespace ODataProvider{
 
 		public void Run(CommandArguments a)
 		{
-			CreateHandler(a, a.DL("url"));
+			CreateHandler(a, a.GetVariable("url"));
 			CreateReader(a);
 			handler.SetListener(this);
 			try
@@ -41,8 +41,8 @@ namespace ODataProvider{
 
 		private void CreateHandler(CommandArguments a, string b)
 		{
-			string text = a.DL("OAuthAccessToken");
-			bool flag = !StringHelper.GD(text) || StringHelper.ToBool(a.DL("UseSSO"), false);
+			string text = a.GetVariable("OAuthAccessToken");
+			bool flag = !StringHelper.GD(text) || StringHelper.ToBool(a.GetVariable("UseSSO"), false);
 			if (flag)
 			{
 				this.context = a;
@@ -66,7 +66,7 @@ namespace ODataProvider{
 		{
 			this.reader = new XmlItemReader(a);
 			this.reader.SetCacheContent(true);
-			this.reader.SetRootPath(new NameValueStore(), this.context.DL("repeatElementXPath"), true);
+			this.reader.SetRootPath(new NameValueStore(), this.context.GetVariable("repeatElementXPath"), true);
 		}
 
 		public string GetDescriptor()

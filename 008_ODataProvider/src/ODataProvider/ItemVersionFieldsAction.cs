@@ -25,8 +25,8 @@ namespace ODataProvider
                 writer.Pe("UsePlatformHTTPClient=true");
             }
 
-            string listId = args.DL("listid");
-            string itemId = args.DL("itemid");
+            string listId = args.GetVariable("listid");
+            string itemId = args.GetVariable("itemid");
             int fieldSize = args.GetVariableIndex("fieldName");
             // With no fields requested, nothing is fetched and no rows are produced.
             if (fieldSize <= 0)

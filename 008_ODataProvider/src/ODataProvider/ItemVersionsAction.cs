@@ -20,14 +20,14 @@ namespace ODataProvider
             connector.Configure();
 
             // Both the list name and the item ID are placed in the URL, so each must be present.
-            string listName = args.DL("originaltablename");
+            string listName = args.GetVariable("originaltablename");
             if (StringHelper.GD(listName))
             {
                 throw ErrorMessages.CreateError("SharePointException",
                     "A list name must be specified.", new object[0]);
             }
 
-            string itemId = args.DL("itemid");
+            string itemId = args.GetVariable("itemid");
             if (StringHelper.GD(itemId))
             {
                 throw ErrorMessages.CreateError("SharePointException",

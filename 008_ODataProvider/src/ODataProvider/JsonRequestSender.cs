@@ -49,7 +49,7 @@ namespace ODataProvider
 
 		public void Execute(CommandArguments sm)
 		{
-			this.SendRequest(sm, sm.DL("postdata"), sm.DL("requesttype"), sm.DL("url"), null, true, false);
+			this.SendRequest(sm, sm.GetVariable("postdata"), sm.GetVariable("requesttype"), sm.GetVariable("url"), null, true, false);
 		}
 
 		public void OnStatus(int a, string b)

@@ -11,7 +11,7 @@ namespace ODataProvider{
 			for (int i = 0; i < c.Length; i++)
 			{
 				string text = c[i];
-				bool flag = StringHelper.GD(request.DL(text));
+				bool flag = StringHelper.GD(request.GetVariable(text));
 				if (flag)
 				{
 					throw ErrorMessages.CreateError("500", "The input, '{0}' must be specified.", new object[]
@@ -21,10 +21,10 @@ namespace ODataProvider{
 				}
 			}
 			
-			fileName = request.DL("file");
-			string b = TrimTrailingSlash(request.DL("url"));
-			string b2 = request.DL("remotefile");
-			string d = ResolveLibraryName(request.DL("library"));
+			fileName = request.GetVariable("file");
+			string b = TrimTrailingSlash(request.GetVariable("url"));
+			string b2 = request.GetVariable("remotefile");
+			string d = ResolveLibraryName(request.GetVariable("library"));
 			string d2 = BuildServerRelativePath(d, b2);
 			remoteUrl = StringHelper.Format(UrlFormat, new string[]
 			{

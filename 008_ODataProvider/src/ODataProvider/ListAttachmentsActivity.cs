@@ -17,13 +17,13 @@ namespace ODataProvider
 				StringHelper.ApplyCertificateFilter(rsbevent, null);
 				request.Pe("UsePlatformHTTPClient=true");
 			}
-			if(StringHelper.GD(rsbevent.DL("list")))
+			if(StringHelper.GD(rsbevent.GetVariable("list")))
 			{
-				request.X(rsbevent.DL("library"));
+				request.X(rsbevent.GetVariable("library"));
 			}
 			else
 			{
-				request.X(rsbevent.DL("list"));
+				request.X(rsbevent.GetVariable("list"));
 			}
 
 			String cookieValue = request.Pe("HttpCookies");
@@ -34,7 +34,7 @@ namespace ODataProvider
 
 			try
 			{
-				request.listAttachments(rsbevent.DL("itemid"));
+				request.listAttachments(rsbevent.GetVariable("itemid"));
 			}
 			catch (BatchException e)
 			{

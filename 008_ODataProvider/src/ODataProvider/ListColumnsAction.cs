@@ -33,7 +33,7 @@ namespace ODataProvider
             {
                 // Fetching the list fields triggers one WriteRowBulk call per column; if the
                 // failure is judged ignorable, the columns gathered so far are still emitted.
-                writer.Gx(args.DL("list"));
+                writer.Gx(args.GetVariable("list"));
             }
             catch (BatchException e)
             {

@@ -165,7 +165,7 @@ internal class ListFieldsActivity : ConnectionCommandBase, IParseListener {
 			SoapResponseParser parser = new SoapResponseParser((IParseListener) this, false);
 			SharePointConnector connector = new SharePointConnector(args, parser);
 			connector.Configure();
-			string listName = args.DL("list");
+			string listName = args.GetVariable("list");
 			// Rejects an empty list name before any request is built, so no URL with an empty
 			// title is ever sent.
 			bool ok = !StringHelper.GD(listName);
@@ -308,8 +308,8 @@ internal class ListPermissionsActivity : ConnectionCommandBase, IParseListener {
 			SoapResponseParser parser = new SoapResponseParser((IParseListener) this, false);
 			SharePointConnector connector = new SharePointConnector(args, parser);
 			connector.Configure();
-			string listName = args.DL("listname");
-			string itemId = args.DL("itemid");
+			string listName = args.GetVariable("listname");
+			string itemId = args.GetVariable("itemid");
 			// The list name is required. The item id is optional.
 			bool ok = !StringHelper.GD(listName);
 			if (!ok) {

@@ -18,9 +18,9 @@ internal class ListFileVersions : ConnectionCommandBase,IJsonFieldWriter {
       throw ErrorMessages.CreateError("SharePoint Exception","This operation is not supported in the GAE platform.");
     }
     // The library must be set on the batch before the file's versions are requested.
-    batch.s(args.DL("library"));
+    batch.s(args.GetVariable("library"));
     {
-      string fileName = args.DL("file");
+      string fileName = args.GetVariable("file");
       try {
         batch.ss(fileName);
         SharePointConnectionBuilder.LogDiagnosticsBase(args,batch);

@@ -34,7 +34,7 @@ namespace ODataProvider
             try
             {
                 // If the list cannot be resolved, the command fails before the query is built.
-                writer.X(args.DL("list"));
+                writer.X(args.GetVariable("list"));
             }
             catch (BatchException e)
             {
@@ -42,7 +42,7 @@ namespace ODataProvider
                 throw new ClientException(e);
             }
 
-            string fields = StringHelper.IfEmpty(args.DL("fields"), "");
+            string fields = StringHelper.IfEmpty(args.GetVariable("fields"), "");
             // "*" sends an empty IncludedFields value, which asks for every field. Otherwise the
             // caller's fields are sent together with a fixed set of internal fields, and some
             // names in that set appear twice.
@@ -57,12 +57,12 @@ namespace ODataProvider
 
             // The item ID is XML-escaped because it is placed inside the CAML query text.
             writer.Ph("<Query><Where><Eq><FieldRef Name=\"ID\" /><Value Type=\"Counter\">" + SecurityElement.Escape(args
-                    .DL("itemid")) + "</Value></Eq></Where></Query>");
+                    .GetVariable("itemid")) + "</Value></Eq></Where></Query>");
 
             // The subfolder is sent only when one is given; the "*" default is sent as is.
-            if (!StringHelper.GD(args.DL("subfolder")))
+            if (!StringHelper.GD(args.GetVariable("subfolder")))
             {
-                writer.Pe("Subfolder=" + args.DL("subfolder"));
+                writer.Pe("Subfolder=" + args.GetVariable("subfolder"));
             }
 
             try

@@ -10,7 +10,7 @@ namespace ODataProvider
         {
             this.helper = new ODataService(args);
             this.ApplyCommonSettings(args);
-            this.helper.DeleteEntity(args.DL(""));
+            this.helper.DeleteEntity(args.GetVariable(""));
         }
 
         public String Describe()

@@ -25,10 +25,10 @@ internal class ListRoles : ConnectionCommandBase, IDirectoryListener {
     try {
       // A user name takes priority over a group name. With neither, the unfiltered call e() is
       // used.
-      if (!StringHelper.GD(args.DL("username"))) {
-        batch.pz(args.DL("username"));
-      } else if (!StringHelper.GD(args.DL("groupname"))) {
-        batch.pX(args.DL("groupname"));
+      if (!StringHelper.GD(args.GetVariable("username"))) {
+        batch.pz(args.GetVariable("username"));
+      } else if (!StringHelper.GD(args.GetVariable("groupname"))) {
+        batch.pX(args.GetVariable("groupname"));
       } else {
         batch.e();
       }

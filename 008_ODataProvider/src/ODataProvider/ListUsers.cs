@@ -21,11 +21,11 @@ internal class ListUsers : ConnectionCommandBase, IDirectoryListener {
     try {
       // Group and role filters are passed as batch options and may be combined. With neither, all
       // users are listed.
-      if (!StringHelper.GD(args.DL("group"))) {
-        batch.pv("UserGroup="+args.DL("group"));
+      if (!StringHelper.GD(args.GetVariable("group"))) {
+        batch.pv("UserGroup="+args.GetVariable("group"));
       }
-      if (!StringHelper.GD(args.DL("role"))) {
-        batch.pv("UserRole="+args.DL("role"));
+      if (!StringHelper.GD(args.GetVariable("role"))) {
+        batch.pv("UserRole="+args.GetVariable("role"));
       }
       batch.X();
     } catch(BatchException e) {

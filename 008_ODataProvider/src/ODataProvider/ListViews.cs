@@ -18,19 +18,19 @@ internal class ListViews : ConnectionCommandBase,ListViewSink {
       StringHelper.ApplyCertificateFilter(args,null);
       options.By("UsePlatformHTTPClient=true");
     }
-    listName = args.DL("list");
+    listName = args.GetVariable("list");
     try {
       // The list name is set first because both the single-view and the all-views calls depend on
       // it.
       options.Bg(listName);
       // A view id takes priority, and the options object itself is queued as the only view.
       // Without a view id or a list, nothing is requested and no rows are written.
-      if (!StringHelper.GD(args.DL("viewid"))) {
-        options.Bf(args.DL("viewid"));
+      if (!StringHelper.GD(args.GetVariable("viewid"))) {
+        options.Bf(args.GetVariable("viewid"));
         options.i();
         views.Add(options);
       }
-      else if (!StringHelper.GD(args.DL("list"))) {
+      else if (!StringHelper.GD(args.GetVariable("list"))) {
         options.s();
       }
       SharePointConnectionBuilder.LogDiagnosticsBy(args,options);

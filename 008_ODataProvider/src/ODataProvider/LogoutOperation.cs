@@ -7,7 +7,7 @@ namespace ODataProvider
 
         public void Execute(CommandArguments args)
         {
-            string url = args.DL("url");
+            string url = args.GetVariable("url");
             if (url != null)
             {
                 if (!(url.EndsWith("/")))

@@ -14,7 +14,7 @@ namespace ODataProvider
 		/// </summary>
 		public void  WriteNavigationColumns(ODataProvider.CommandArguments args)
 		{
-			EvdeFen.Sql.ColumnInfo[] cols = ODataProvider.ColumnProvider.O((EvdeFen.Sql.IDataConnection) this.Connection, args.DL("tablename"));
+			EvdeFen.Sql.ColumnInfo[] cols = ODataProvider.ColumnProvider.O((EvdeFen.Sql.IDataConnection) this.Connection, args.GetVariable("tablename"));
 			for (int i = 0; i < cols.Length; i++)
 			{
 				if (ODataProvider.StringHelper.ToBool(cols[i].GetExtraInfo("other:isnavigation"),false))

@@ -15,11 +15,11 @@ namespace ODataProvider
         {
             var oauth = OAuthContext.CreateFromSettings(args);
             oauth.SetVersion("2.0");
-            oauth.SetAuthorizeUrl(args.DL("siteurl") + "/_layouts/oauthauthorize.aspx");
-            oauth.SetCallbackUrl(args.DL("CallbackUrl"));
+            oauth.SetAuthorizeUrl(args.GetVariable("siteurl") + "/_layouts/oauthauthorize.aspx");
+            oauth.SetCallbackUrl(args.GetVariable("CallbackUrl"));
             oauth.SetSuccessMessage("SharePoint Authorization Successful!");
             oauth.SetFailureMessage("SharePoint Authorization Failed!");
-            oauth.SetRequestTokenUrl(args.DL("access_token_url"));
+            oauth.SetRequestTokenUrl(args.GetVariable("access_token_url"));
             var result = oauth;
             return result;
         }
@@ -45,8 +45,8 @@ namespace ODataProvider
         {
             OAuthContext oauth = BuildAuthorization(args);
 
-            string host = ExtractHost(args.DL("siteURL"));
-            string realm = ExtractRealm(args, args.DL("siteURL"));
+            string host = ExtractHost(args.GetVariable("siteURL"));
+            string realm = ExtractRealm(args, args.GetVariable("siteURL"));
 
             if (StringHelper.GD(host))
             {
@@ -65,7 +65,7 @@ namespace ODataProvider
             var parameters = new NameValueStore();
             // The client ID and resource are qualified with the realm; the resource is made of the
             // fixed resource ID, "/", the host, "@" and the realm.
-            parameters.s("client_id", args.DL("client_id") + "@" + realm);
+            parameters.s("client_id", args.GetVariable("client_id") + "@" + realm);
             parameters.s("resource", SharePointResourceId + "/" + host + "@" + realm);
             oauth.SetExtraParameters(parameters);
             OAuthFlow.DispatchTokenRequest(oauth, args, true, 1);

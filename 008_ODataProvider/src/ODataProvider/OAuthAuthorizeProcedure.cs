@@ -422,7 +422,7 @@ namespace ODataProvider{
 		}
 
 		public void BuildAssociationRequest(CommandArguments args) {
-			string fromTable = Context.DL("fromtable");
+			string fromTable = Context.GetVariable("fromtable");
 			EvdeFen.Sql.ColumnInfo[] columns = ColumnProvider.O(Connection, fromTable);
 
 
@@ -430,7 +430,7 @@ namespace ODataProvider{
 			string toKeyType = "";
 
 			string refTable = "";
-			string navProperty = args.DL("tonavigationproperty");
+			string navProperty = args.GetVariable("tonavigationproperty");
 			bool isCollection = false;
 			for (int i = 0; i < columns.Length; i++) {
 				if (columns[i].GetIsKey()) {
@@ -477,11 +477,11 @@ namespace ODataProvider{
 
 
 			AddFormatHeader(RequestData, ColumnProvider.Y(args, fromTable, ResolveSegments));
-			RequestData.AI("sourceid", sourceUrl + "(" + ODataFormatter.FormatLiteralOptions(fromKeyType, args.DL("fromid"), version, "", convertToGmt, GetDateFormat(), GetDateTimeFormat(), GetDateTimeOffsetFormat(), "", true) + ")/");
+			RequestData.AI("sourceid", sourceUrl + "(" + ODataFormatter.FormatLiteralOptions(fromKeyType, args.GetVariable("fromid"), version, "", convertToGmt, GetDateFormat(), GetDateTimeFormat(), GetDateTimeOffsetFormat(), "", true) + ")/");
 			RequestData.AI("destinationentityset", navProperty);
-			RequestData.AI("destinationid", destinationUrl + "(" + ODataFormatter.FormatLiteralOptions(toKeyType, args.DL("toid"), version, "", convertToGmt, GetDateFormat(), GetDateTimeFormat(), GetDateTimeOffsetFormat(), "", true) + ")/");
-			if (!StringHelper.GD(args.DL(""))) {
-				RequestData.AI("method", args.DL("").ToUpper());
+			RequestData.AI("destinationid", destinationUrl + "(" + ODataFormatter.FormatLiteralOptions(toKeyType, args.GetVariable("toid"), version, "", convertToGmt, GetDateFormat(), GetDateTimeFormat(), GetDateTimeOffsetFormat(), "", true) + ")/");
+			if (!StringHelper.GD(args.GetVariable(""))) {
+				RequestData.AI("method", args.GetVariable("").ToUpper());
 			}
 			else if (!isCollection) {
 				RequestData.AI("method", "PUT");

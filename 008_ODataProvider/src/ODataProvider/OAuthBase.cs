@@ -38,8 +38,8 @@ internal class OAuthBase : ODataRequestBuilder {
   protected internal void RequestAccessToken(CommandArguments args) {
     LoadSettings();
     GetDateTimeFormat();
-    if(!StringHelper.GD(args.DL("granttype"))) {
-      GrantType = args.DL("granttype");
+    if(!StringHelper.GD(args.GetVariable("granttype"))) {
+      GrantType = args.GetVariable("granttype");
     }
 
     RequestData.AI("granttype", GrantType);
@@ -61,8 +61,8 @@ internal class OAuthBase : ODataRequestBuilder {
       throw LocalizedMessages.CreateError("GetOAuthAccessToken", "The OAuthClientId and OAuthClientSecret values must be specified.");
     }
 
-    if(!StringHelper.GD(args.DL("authmode"))) {
-      string authMode = args.DL("authmode");
+    if(!StringHelper.GD(args.GetVariable("authmode"))) {
+      string authMode = args.GetVariable("authmode");
       if(authMode.ToLower().Equals("web")) {
         RequestData.AI("authmode", "Web");
       }
@@ -71,16 +71,16 @@ internal class OAuthBase : ODataRequestBuilder {
       }
     }
 
-    if(!StringHelper.GD(Context.DL("AuthToken"))) {
-      RequestData.AI("AuthToken", Context.DL("AuthToken"));
+    if(!StringHelper.GD(Context.GetVariable("AuthToken"))) {
+      RequestData.AI("AuthToken", Context.GetVariable("AuthToken"));
     }
 
-    if(!StringHelper.GD(Context.DL("AuthSecret"))) {
-      RequestData.AI("AuthSecret", Context.DL("AuthSecret"));
+    if(!StringHelper.GD(Context.GetVariable("AuthSecret"))) {
+      RequestData.AI("AuthSecret", Context.GetVariable("AuthSecret"));
     }
 
-    if(!StringHelper.GD(Context.DL("CallbackUrl"))) {
-      RequestData.AI("CallbackUrl", Context.DL("CallbackUrl"));
+    if(!StringHelper.GD(Context.GetVariable("CallbackUrl"))) {
+      RequestData.AI("CallbackUrl", Context.GetVariable("CallbackUrl"));
     }
 
     RunOperation();

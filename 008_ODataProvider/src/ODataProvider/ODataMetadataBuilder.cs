@@ -7,7 +7,7 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 		PopulateSchema(args);
 	}
 	public void PopulateSchema(CommandArguments args) {
-		TableName=args.DL("tablename");
+		TableName=args.GetVariable("tablename");
 		bool allowResourceUrl;
 		EvdeFen.Sql.TableInfo table;
 		SessionOperation operation;
@@ -24,7 +24,7 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 		NavigationAsViews=Connection.xy("NavigationPropertiesAsViews",NavigationAsViews);SupportsExpand=Connection.xy("SupportsExpand",SupportsExpand);if(!NavigationAsViews)NavigationAsViews=Connection.xy("NavigationProperitesAsViews",false);
 		// The table is looked up only when a name is given and either views or resource URLs are
 		// enabled.
-		if(!(StringHelper.GD(TableName)||(!NavigationAsViews&&!allowResourceUrl)))table=ColumnProvider.Y(args,args.DL("tablename"),true);operation=new SessionOperation();isNavigationTable=false;
+		if(!(StringHelper.GD(TableName)||(!NavigationAsViews&&!allowResourceUrl)))table=ColumnProvider.Y(args,args.GetVariable("tablename"),true);operation=new SessionOperation();isNavigationTable=false;
 		if(table!=null&&(StringHelper.EqualsIgnoreCase(table.GetExtraInfo("other:TableKind"),"navigation_set")||StringHelper.EqualsIgnoreCase(table.GetExtraInfo("other:TableKind"),"navigation_single"))) {
 			// The parent name is the segment before the last one in the href. For example,
 			// "x/Orders/Items" first becomes "x/Orders" and then "Orders".
@@ -37,7 +37,7 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 		columnSize=Connection.GetConnectionProperty("ColumnSize");defaultColumnSize=Connection.GetConnectionProperty("DefaultColumnSize");if(!StringHelper.GD(TableName))LoadTableRenames();
 		// Errors while gathering real-name renames are ignored, and the schema is still built
 		// without them.
-		try {tables=Connection.GetTables(Context.DL("catalogname"),Context.DL("schemaname"),null);
+		try {tables=Connection.GetTables(Context.GetVariable("catalogname"),Context.GetVariable("schemaname"),null);
 		foreach(EvdeFen.Sql.TableInfo current in tables) { tableInfo=current;
 			if(!(StringHelper.GD(tableInfo.GetExtraInfo("other:TableRealName"))||StringHelper.EqualsIgnoreCase(tableInfo.GetExtraInfo("other:TableRealName"),tableInfo.GetTableName())))ColumnRenames.O(tableInfo.GetExtraInfo("other:TableRealName"),tableInfo.GetTableName());
 		}

@@ -26,10 +26,10 @@ namespace ODataProvider
 		public ODataMetadataParser(CommandArguments arguments)
 		{
 			base.Context=arguments;
-			string url=arguments.DL("url");
-			if(!StringHelper.GD(arguments.DL("")))
+			string url=arguments.GetVariable("url");
+			if(!StringHelper.GD(arguments.GetVariable("")))
 			{
-				url=arguments.DL("");
+				url=arguments.GetVariable("");
 			}
 			if(!url.EndsWith("/"))
 			{
@@ -52,8 +52,8 @@ namespace ODataProvider
 			serviceUrl=url;
 			metadata=new QueryNode();
 			metadata.Title=url;
-			getAnnotations=StringHelper.ToBool(arguments.DL("getannotations"),false);
-			getFunctions=StringHelper.ToBool(arguments.DL("getfunctions"),false);
+			getAnnotations=StringHelper.ToBool(arguments.GetVariable("getannotations"),false);
+			getFunctions=StringHelper.ToBool(arguments.GetVariable("getfunctions"),false);
 			Reader=new MetadataReader();
 			Reader.SetCallback(this);
 			Reader.SetFlag(false);
@@ -188,7 +188,7 @@ namespace ODataProvider
 				throw new CompileException("xml",StringHelper.GetMessage(parseError));
 			}
 			metadata.Rank=ODataVersion;
-			bool sortColumns=StringHelper.ToBool(base.Context.DL("sortcolumns"),true);
+			bool sortColumns=StringHelper.ToBool(base.Context.GetVariable("sortcolumns"),true);
 			if(resolveTargets)
 			{
 				for(int i=0; i<pendingTypeRefs.F(); i++)

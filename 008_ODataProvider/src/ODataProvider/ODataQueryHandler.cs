@@ -102,8 +102,8 @@ namespace ODataProvider {
       bool urlResolved = false;
       bool resolvedFromParent = false;
       RequestData.AI( "urltype", "search" );
-      if ( !StringHelper.GD( args.DL( "id" ) ) && UseIdUrl ) {
-        RequestData.AI( "url", args.DL( "id" ) );
+      if ( !StringHelper.GD( args.GetVariable( "id" ) ) && UseIdUrl ) {
+        RequestData.AI( "url", args.GetVariable( "id" ) );
         RequestData.AI( "urltype", "id" );
         urlResolved = true;
         UseClientSidePaging = false;
@@ -180,7 +180,7 @@ namespace ODataProvider {
           pagingByOffset = true;
           // With no continuation token, the provider is given the page size and a first token, and
           // this call returns without sending a request.
-          if ( StringHelper.GD( args.DL( "rows@next" ) ) ) {
+          if ( StringHelper.GD( args.GetVariable( "rows@next" ) ) ) {
             if ( singlePage ) {
               ( ( ITokenReceiver )pageProvider ).m( true );
             } else {
@@ -194,7 +194,7 @@ namespace ODataProvider {
               int[] sizeHolder = new int[ 1 ];
               // A continuation token carries both the skip offset and the page size; the size
               // comes back through the one-element array.
-              SkipCount = ITokenReceiver.a( args.DL( "rows@next" ), sizeHolder );
+              SkipCount = ITokenReceiver.a( args.GetVariable( "rows@next" ), sizeHolder );
               pageSize = sizeHolder[ 0 ];
             }
           }
@@ -205,12 +205,12 @@ namespace ODataProvider {
         }
       }
 
-      if ( !StringHelper.GD( args.DL( "directurl" ) ) ) {
-        RequestData.AI( "directurl", args.DL( "directurl" ) );
-        RequestData.AI( "url", args.DL( "directurl" ) );
+      if ( !StringHelper.GD( args.GetVariable( "directurl" ) ) ) {
+        RequestData.AI( "directurl", args.GetVariable( "directurl" ) );
+        RequestData.AI( "url", args.GetVariable( "directurl" ) );
         RequestData.AI( "urltype", "direct" );
-        if ( !StringHelper.GD( args.DL( "urltype" ) ) ) {
-          RequestData.AI( "urltype", args.DL( "urltype" ) );
+        if ( !StringHelper.GD( args.GetVariable( "urltype" ) ) ) {
+          RequestData.AI( "urltype", args.GetVariable( "urltype" ) );
         }
 
         urlResolved = true;
@@ -218,8 +218,8 @@ namespace ODataProvider {
 
       // A continuation token is used here only when the provider is not an offset-based token
       // receiver, which handles its own tokens above.
-      if ( !StringHelper.GD( args.DL( "rows@next" ) ) && !( pageProvider is ITokenReceiver && !singlePage ) ) {
-        string nextToken = args.DL( "rows@next" );
+      if ( !StringHelper.GD( args.GetVariable( "rows@next" ) ) && !( pageProvider is ITokenReceiver && !singlePage ) ) {
+        string nextToken = args.GetVariable( "rows@next" );
         pageNumber = 0;
         if ( rowLimit > 0 ) {
           UseBatch = true;
@@ -348,8 +348,8 @@ namespace ODataProvider {
         RequestData.AI( "count", countOption );
       }
 
-      if ( !StringHelper.GD( args.DL( "QueryOptions" ) ) ) {
-        RequestData.AI( "customqueryoptions", args.DL( "QueryOptions" ) );
+      if ( !StringHelper.GD( args.GetVariable( "QueryOptions" ) ) ) {
+        RequestData.AI( "customqueryoptions", args.GetVariable( "QueryOptions" ) );
       }
 
       // A configured table href is used only when no other step has resolved the URL.
@@ -396,7 +396,7 @@ namespace ODataProvider {
         }
 
         if ( StringHelper.GD( tableHref ) ) {
-          tableHref = args.DL( "tablehref" );
+          tableHref = args.GetVariable( "tablehref" );
           if ( StringHelper.GD( tableHref ) ) {
             // When neither the table nor the arguments give a href, it is built from the service
             // URL and the table name.
@@ -647,8 +647,8 @@ namespace ODataProvider {
     static void CollectReflectedValues( EvdeFen.Sql.ColumnInfo[] columns, string infoName, CommandArguments args, EvdeFen.Sql.SqlConditionNode criteria, StringDictionary<string, string> values ) {
       foreach ( EvdeFen.Sql.ColumnInfo column in columns ) {
         if ( !StringHelper.GD( column.GetExtraInfo( infoName ) ) && StringHelper.ToBool( column.GetExtraInfo( infoName ), false ) ) {
-          if ( args.DL( column.GetColumnName() ) != null ) {
-            values.O( column.GetColumnName(), args.DL( column.GetColumnName() ) );
+          if ( args.GetVariable( column.GetColumnName() ) != null ) {
+            values.O( column.GetColumnName(), args.GetVariable( column.GetColumnName() ) );
           } else if ( criteria != null ) {
             string value = ColumnProvider.te( criteria, column.GetColumnName() );
             if ( !StringHelper.GD( value ) ) {

@@ -1382,10 +1382,10 @@ namespace ODataProvider {
 			}
 			this.RequestData.AI("entityset", entitySet);
 			this.RequestData.AI("id", !id.Equals("") ? id : this.FormatEntityId(null, table.GetTableName(), this.GetODataVersionNumber(), false, this.RequestData, ""));
-			flag = !this.UseETags || StringHelper.GD(args.DL("etag"));
+			flag = !this.UseETags || StringHelper.GD(args.GetVariable("etag"));
 			if ( !flag )
 			{
-				this.RequestData.AI("etag", this.EncodeEtag(args.DL("etag")));
+				this.RequestData.AI("etag", this.EncodeEtag(args.GetVariable("etag")));
 			}
 			this.AddODataVersionHeader(this.RequestData);
 			this.AddFormatHeader(this.RequestData, table);

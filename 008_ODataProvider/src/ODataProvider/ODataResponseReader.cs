@@ -39,27 +39,27 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
   /// </summary>
   public ODataResponseReader(CommandArguments args) {
     base.Context = args;
-    SetODataVersion(base.Context.DL("odataversion"));
-    useIdUrl = StringHelper.ToBool(base.Context.DL("useidurl"), useIdUrl);
+    SetODataVersion(base.Context.GetVariable("odataversion"));
+    useIdUrl = StringHelper.ToBool(base.Context.GetVariable("useidurl"), useIdUrl);
     String [] parentIdNames = args.GetVariables().Do("parentid:*");
     foreach (String name in parentIdNames) {
       // Strips the 9-character "parentid:" prefix, so "parentid:Orders" is stored as "Orders".
-      parentIds.O(TextHelper.Substring(name, 9), args.DL(name));
+      parentIds.O(TextHelper.Substring(name, 9), args.GetVariable(name));
     }
-    if (!StringHelper.GD(base.Context.DL("format"))) {
-      PayloadFormat = base.Context.DL("format").ToUpper();
+    if (!StringHelper.GD(base.Context.GetVariable("format"))) {
+      PayloadFormat = base.Context.GetVariable("format").ToUpper();
     }
-    if (!StringHelper.GD(base.Context.DL("collectionformat"))) {
-      CollectionFormat = base.Context.DL("collectionformat").ToLower();
+    if (!StringHelper.GD(base.Context.GetVariable("collectionformat"))) {
+      CollectionFormat = base.Context.GetVariable("collectionformat").ToLower();
     }
-    if (!StringHelper.GD(base.Context.DL("pushOnNavigation"))) {
-      PushOnNavigation = base.Context.DL("pushOnNavigation");
+    if (!StringHelper.GD(base.Context.GetVariable("pushOnNavigation"))) {
+      PushOnNavigation = base.Context.GetVariable("pushOnNavigation");
     }
-    if (!StringHelper.GD(base.Context.DL("parentType"))) {
-      parentType = base.Context.DL("parentType");
+    if (!StringHelper.GD(base.Context.GetVariable("parentType"))) {
+      parentType = base.Context.GetVariable("parentType");
     }
-    if (!StringHelper.GD(base.Context.DL("navigationType"))) {
-      navigationType = base.Context.DL("navigationType");
+    if (!StringHelper.GD(base.Context.GetVariable("navigationType"))) {
+      navigationType = base.Context.GetVariable("navigationType");
     }
     ConfigureJson(args);
     ConfigureAtom(args);
@@ -180,7 +180,7 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
           base.Context.SetProperty("meta:keeppaging", jsonPagingHandler.NextPageLink);
           base.Context.PushResult();
         } else {
-          if (jsonPagingHandler.IsPageEnd() && !StringHelper.GD(base.Context.DL("top"))) {
+          if (jsonPagingHandler.IsPageEnd() && !StringHelper.GD(base.Context.GetVariable("top"))) {
             base.Context.SetProperty("meta:keeppaging", "cdataoffset");
             base.Context.PushResult();
           }
@@ -258,8 +258,8 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
 
   private void ConfigureJson(CommandArguments args) {
     String[] collections = null;
-    if (!StringHelper.GD(args.DL("collections"))) {
-      collections = StringHelper.Us(args.DL("collections"), true);
+    if (!StringHelper.GD(args.GetVariable("collections"))) {
+      collections = StringHelper.Us(args.GetVariable("collections"), true);
     }
     NameValueStore nameMap = new NameValueStore();
     NameValueStore collectionMap = new NameValueStore();
@@ -279,8 +279,8 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
       resultsPath = "/json/d/";
     }
     String entityName = "";
-    if (!StringHelper.GD(args.DL("xpathentityname"))) {
-      entityName = args.DL("xpathentityname");
+    if (!StringHelper.GD(args.GetVariable("xpathentityname"))) {
+      entityName = args.GetVariable("xpathentityname");
     }
     int subRepeatCount = base.Context.GetVariableIndex("subrepeatXPaths");
     for (int i = 0; i < subRepeatCount; i++) {
@@ -374,7 +374,7 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
           repeatPaths.Add(args.GetVariableAt("setcustompaths", i));
         }
       } else {
-        if (parentType.Equals("EntitySet") && !"id".Equals(args.DL("urltype"))) {
+        if (parentType.Equals("EntitySet") && !"id".Equals(args.GetVariable("urltype"))) {
           repeatPaths.Add("/json/d/results" + entityName);
           repeatPaths.Add("/json/value" + entityName);
           AddRenamePaths(args, "/json/d/results/", nameMap);
@@ -403,7 +403,7 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
       for (int i = 0; i < args.GetVariableIndex("elementmap:path"); i++) {
         nameMap.s("/json/" + args.GetVariableAt("elementmap:path", i), args.GetVariableAt("elementmap:name", i));
       }
-      if (StringHelper.ToBool(base.Context.DL("setrepeatnameelementmap"), false)) {
+      if (StringHelper.ToBool(base.Context.GetVariable("setrepeatnameelementmap"), false)) {
         NameValueStore repeatNameMap = new NameValueStore();
         for (int i = 0; i < args.GetVariableIndex("repeatnameelementmap:path"); i++) {
           repeatNameMap.s("/json/" + args.GetVariableAt("repeatnameelementmap:path", i), args.GetVariableAt("repeatnameelementmap:name", i));
@@ -430,8 +430,8 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
     atomReader.SetItemSink((IJsonReaderEvents) this);
     atomReader.SetIndexedPath(false);
     String[] collections = null;
-    if (!StringHelper.GD(args.DL("collections"))) {
-      collections = StringHelper.Us(args.DL("collections"), true);
+    if (!StringHelper.GD(args.GetVariable("collections"))) {
+      collections = StringHelper.Us(args.GetVariable("collections"), true);
     }
     NameValueStore nameMap = new NameValueStore();
     NameValueStore collectionMap = new NameValueStore();
@@ -440,8 +440,8 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
     // The feed's links map to columns so that paging links can be read from them.
     nameMap.s("/feed/link@rel", "link_rel");
     nameMap.s("/feed/link@href", "link_href");
-    if (!StringHelper.GD(args.DL("repeatpath"))) {
-      repeatPaths.Add(args.DL("repeatpath"));
+    if (!StringHelper.GD(args.GetVariable("repeatpath"))) {
+      repeatPaths.Add(args.GetVariable("repeatpath"));
     } else {
       if (!StringHelper.GD(PushOnNavigation)) {
         if (parentType.Equals("EntitySet")) {

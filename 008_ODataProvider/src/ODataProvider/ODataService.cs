@@ -31,29 +31,29 @@ namespace ODataProvider {
 		/// <param name="con"></param>
 		public ODataService(CommandArguments con) {
 			this.Context = con;
-			if (!StringHelper.GD(Context.DL("DateTimeFormat"))) {
-				this.DateTimeFormat = Context.DL("DateTimeFormat");
+			if (!StringHelper.GD(Context.GetVariable("DateTimeFormat"))) {
+				this.DateTimeFormat = Context.GetVariable("DateTimeFormat");
 			}
-			if (!StringHelper.GD(Context.DL("DateFormat"))) {
-				DateFormat = Context.DL("DateFormat");
+			if (!StringHelper.GD(Context.GetVariable("DateFormat"))) {
+				DateFormat = Context.GetVariable("DateFormat");
 			}
-			if (!StringHelper.GD(Context.DL("DateTimeOffsetFormat"))) {
-				this.DateTimeOffsetFormat = Context.DL("DateTimeOffsetFormat");
+			if (!StringHelper.GD(Context.GetVariable("DateTimeOffsetFormat"))) {
+				this.DateTimeOffsetFormat = Context.GetVariable("DateTimeOffsetFormat");
 			}
-			if (!StringHelper.GD(Context.DL("ConvertToTimezone"))) {
-				TimezoneConversion = Context.DL("ConvertToTimezone");
+			if (!StringHelper.GD(Context.GetVariable("ConvertToTimezone"))) {
+				TimezoneConversion = Context.GetVariable("ConvertToTimezone");
 			}
-			if (!StringHelper.GD(Context.DL("useidurl"))) {
-				UseIdUrl = StringHelper.ToBool(Context.DL("useidurl"), UseIdUrl);
+			if (!StringHelper.GD(Context.GetVariable("useidurl"))) {
+				UseIdUrl = StringHelper.ToBool(Context.GetVariable("useidurl"), UseIdUrl);
 			}
 		}
 
 		/// <param name="outputTables"></param>
 		/// <param name="queryType"></param>
 		public void ExecuteRequest(string outputTables, string queryType, string httpmethod) {
-			setEncoding(Context.DL("charset"));
+			setEncoding(Context.GetVariable("charset"));
 			HttpRequest rText = new HttpRequest(Context.GetVariables());
-			string count = Context.DL("count");
+			string count = Context.GetVariable("count");
 
 			if (StringHelper.GD(httpmethod)) {
 				httpmethod = "GET";
@@ -80,8 +80,8 @@ namespace ODataProvider {
 
 			// This runs after the URL has been built, so "baseurl" only affects ServiceRoot for
 			// later calls, not the request being sent now.
-			if (StringHelper.GD(this.ServiceRoot) && !StringHelper.GD(Context.DL("baseurl"))) {
-				this.ServiceRoot = Context.DL("baseurl");
+			if (StringHelper.GD(this.ServiceRoot) && !StringHelper.GD(Context.GetVariable("baseurl"))) {
+				this.ServiceRoot = Context.GetVariable("baseurl");
 			}
 
 			if (!this.ServiceRoot.EndsWith("/")) {
@@ -92,16 +92,16 @@ namespace ODataProvider {
 				rlog.Enabled = true;
 			}
 
-			if ("Singleton".Equals(Context.DL("kind"))) {
+			if ("Singleton".Equals(Context.GetVariable("kind"))) {
 				rlog.IsStreaming = true;
 			}
 
-			if (!StringHelper.GD(Context.DL("collectionformat"))) {
-				rlog.CollectionFormat = Context.DL("collectionformat").ToLower();
+			if (!StringHelper.GD(Context.GetVariable("collectionformat"))) {
+				rlog.CollectionFormat = Context.GetVariable("collectionformat").ToLower();
 			}
 
-			if (!StringHelper.GD(Context.DL("pushOnNavigation"))) {
-				rlog.PushOnNavigation = Context.DL("pushOnNavigation");
+			if (!StringHelper.GD(Context.GetVariable("pushOnNavigation"))) {
+				rlog.PushOnNavigation = Context.GetVariable("pushOnNavigation");
 			}
 
 			//add accept header
@@ -110,7 +110,7 @@ namespace ODataProvider {
 			}
 			AddODataVersion(rText);
 			outputTables = StringHelper.Replace(outputTables, "&apos;", "'");
-			string pd = Context.DL("postdata");
+			string pd = Context.GetVariable("postdata");
 			if (StringHelper.GD(pd))
 				pd = "";
 
@@ -166,24 +166,24 @@ namespace ODataProvider {
 		/// <param name="success"></param>
 		public void LoadMetadata(bool success) {
 			this.PayloadFormat = "XML";
-			setEncoding(Context.DL("charset"));
+			setEncoding(Context.GetVariable("charset"));
 			ODataMetadataParser r = new ODataMetadataParser(Context);
 			r.SetODataVersion("" + this.ODataVersion);
 			r.SetPayloadFormat(this.PayloadFormat);
 			r.SetResolveTargets(success);
 
-			if (!StringHelper.GD(Context.DL("_metadatafile"))) {
-				r.OnValueChanged(Context.DL("_metadatafile"));
+			if (!StringHelper.GD(Context.GetVariable("_metadatafile"))) {
+				r.OnValueChanged(Context.GetVariable("_metadatafile"));
 				r.FinalizeModel();
 			} else {
 				//set the url for the metadata endpoint
 				string murl = "";
-				if (!StringHelper.GD(Context.DL("_odataserviceurl"))) {
-					murl = BuildUrl(Context.DL("_odataserviceurl"), "metadata");
+				if (!StringHelper.GD(Context.GetVariable("_odataserviceurl"))) {
+					murl = BuildUrl(Context.GetVariable("_odataserviceurl"), "metadata");
 				} else if (!StringHelper.GD(this.ServiceRoot)) {
 					murl = BuildUrl(this.ServiceRoot, "metadata");
 				} else {
-					murl = BuildUrl(Context.DL("url"), "metadata");
+					murl = BuildUrl(Context.GetVariable("url"), "metadata");
 				}
 
 				HttpRequest rText = new HttpRequest(Context.GetVariables());
@@ -209,17 +209,17 @@ namespace ODataProvider {
 		}
 
 		private void ReadServiceDocument(bool getMetaData) {
-			setEncoding(Context.DL("charset"));
+			setEncoding(Context.GetVariable("charset"));
 			HttpRequest rText = new HttpRequest(Context.GetVariables());
 			
 			//Lets make sure the full URL is specified
 			string outputTables = "";
-			if (!StringHelper.GD(Context.DL("_odataserviceurl"))) {
-				outputTables = Context.DL("_odataserviceurl");
+			if (!StringHelper.GD(Context.GetVariable("_odataserviceurl"))) {
+				outputTables = Context.GetVariable("_odataserviceurl");
 			} else if (!StringHelper.GD(this.ServiceRoot)) {
 				outputTables = ValidateURL(this.ServiceRoot);
 			} else {
-				outputTables = ValidateURL(Context.DL("url"));
+				outputTables = ValidateURL(Context.GetVariable("url"));
 			}
 
 			//Update the odataserviceurl in case user didnt use baseurl
@@ -235,7 +235,7 @@ namespace ODataProvider {
 			}
 			this.AddODataVersion(rText);
 
-			bool allowResourceUrl = StringHelper.ToBool(Context.DL("allowresourceurl"), false);
+			bool allowResourceUrl = StringHelper.ToBool(Context.GetVariable("allowresourceurl"), false);
 
 			TablesFeedReader rlog = new TablesFeedReader(Context);
 			rlog.SetProcessEntries(getMetaData);
@@ -247,8 +247,8 @@ namespace ODataProvider {
 
 			string orig_url = "";
 
-			if (!StringHelper.GD(Context.DL("customurlparams"))) {
-				outputTables = outputTables + "?" + Context.DL("customurlparams");
+			if (!StringHelper.GD(Context.GetVariable("customurlparams"))) {
+				outputTables = outputTables + "?" + Context.GetVariable("customurlparams");
 			}
 
 			sendRequest(outputTables, "", rText, rlog, "GET", false, "");
@@ -294,7 +294,7 @@ namespace ODataProvider {
 
 		/// <param name="httpmethod"></param>
 		public void InsertEntity(string httpmethod) {
-			setEncoding(Context.DL("charset"));
+			setEncoding(Context.GetVariable("charset"));
 			HttpRequest rText = new HttpRequest(Context.GetVariables());
 			if (this.PayloadFormat.Equals("")) {
 				this.PayloadFormat = "XML";
@@ -313,14 +313,14 @@ namespace ODataProvider {
 
 				outputTables = BuildUrl(this.ServiceRoot, "insert");
 			} else {
-				outputTables = BuildUrl(Context.DL("url"), "insert");
+				outputTables = BuildUrl(Context.GetVariable("url"), "insert");
 			}
 
 			//add auth
 			AddAuthHeader(rText, outputTables);
 			this.ParseProperties();
 
-			string pd = Context.DL("postdata");
+			string pd = Context.GetVariable("postdata");
 			if (pd == null) {
 				pd = "";
 			}
@@ -339,17 +339,17 @@ namespace ODataProvider {
 
 			if (StringHelper.GD(pd)) {
 				if (this.PayloadFormat.Equals("ATOM") || this.PayloadFormat.Equals("XML")) {
-					pd = ODataFormatter.BuildEntryXml("", prefix, "", Context.DL("schemanamespace"), Context.DL("entityname"), PropertyDefinitions, ODataVersion, DateFormat, DateTimeFormat, DateTimeOffsetFormat, TimezoneConversion, "insert");
+					pd = ODataFormatter.BuildEntryXml("", prefix, "", Context.GetVariable("schemanamespace"), Context.GetVariable("entityname"), PropertyDefinitions, ODataVersion, DateFormat, DateTimeFormat, DateTimeOffsetFormat, TimezoneConversion, "insert");
 				} else {
-					pd = ODataFormatter.BuildJsonEntry("", prefix, "", Context.DL("schemanamespace"), Context.DL("entityname"), PropertyDefinitions, ODataVersion, DateFormat, DateTimeFormat, DateTimeOffsetFormat, StringHelper.ToBool(Context.DL("excludeType"), false), TimezoneConversion, "insert");
+					pd = ODataFormatter.BuildJsonEntry("", prefix, "", Context.GetVariable("schemanamespace"), Context.GetVariable("entityname"), PropertyDefinitions, ODataVersion, DateFormat, DateTimeFormat, DateTimeOffsetFormat, StringHelper.ToBool(Context.GetVariable("excludeType"), false), TimezoneConversion, "insert");
 				}
 			}
 			
 			ODataResponseReader rlog = new ODataResponseReader(Context);
 			rlog.Enabled = true;
 
-			if (!StringHelper.GD(Context.DL("collectionformat"))) {
-				rlog.CollectionFormat = Context.DL("collectionformat").ToLower();
+			if (!StringHelper.GD(Context.GetVariable("collectionformat"))) {
+				rlog.CollectionFormat = Context.GetVariable("collectionformat").ToLower();
 			}
 
 			ResponseBuffer r = null;
@@ -380,7 +380,7 @@ namespace ODataProvider {
 		
 		/// <param name="httpmethod"></param>
 		public void UpdateEntity(string httpmethod) {
-			setEncoding(Context.DL("charset"));
+			setEncoding(Context.GetVariable("charset"));
 			HttpRequest rText = new HttpRequest(Context.GetVariables());
 			
 			//reset dataformat if it is null
@@ -402,14 +402,14 @@ namespace ODataProvider {
 
 			//Construct the url
 			string outputTables = "";
-			if (!StringHelper.GD(Context.DL("id"))) {
-				outputTables = ValidateURL(Context.DL("id"));
+			if (!StringHelper.GD(Context.GetVariable("id"))) {
+				outputTables = ValidateURL(Context.GetVariable("id"));
 			} else {
 				throw new ClientException("You must specify the id in order to perform an update operation.");
 			}
 
-			if (!StringHelper.GD(Context.DL("customurlparams"))) {
-				outputTables = outputTables + "?" + Context.DL("customurlparams");
+			if (!StringHelper.GD(Context.GetVariable("customurlparams"))) {
+				outputTables = outputTables + "?" + Context.GetVariable("customurlparams");
 			}
 			//add auth
 			AddAuthHeader(rText, outputTables);
@@ -424,15 +424,15 @@ namespace ODataProvider {
 
 			bool useeTags = true;
 
-			if (!StringHelper.GD(Context.DL("useetags"))) {
-				useeTags = BooleanParser.IsTrue(Context.DL("useetags"));
+			if (!StringHelper.GD(Context.GetVariable("useetags"))) {
+				useeTags = BooleanParser.IsTrue(Context.GetVariable("useetags"));
 			}
 
 			// ETags are on by default; without a stored etag, If-Match "*" is sent, which matches
 			// any current version, so the change is made without a concurrency check.
 			if (useeTags) {
-				if (!StringHelper.GD(Context.DL("etag"))) {
-					rText.W("If-Match", Context.DL("etag"));
+				if (!StringHelper.GD(Context.GetVariable("etag"))) {
+					rText.W("If-Match", Context.GetVariable("etag"));
 				} else {
 					rText.W("If-Match", "*");
 				}
@@ -440,7 +440,7 @@ namespace ODataProvider {
 			
 			this.ParseProperties();
 			
-			string pd = Context.DL("postdata");
+			string pd = Context.GetVariable("postdata");
 			if (pd == null) {
 				pd = "";
 			}
@@ -458,9 +458,9 @@ namespace ODataProvider {
 				if (this.PayloadFormat.Equals("ATOM") || this.PayloadFormat.Equals("XML")) {
 					// XML updates pass the entity URL into the entry; JSON updates pass none and
 					// use the "insert" mode.
-					pd = ODataFormatter.BuildEntryXml(outputTables, link, "", Context.DL("schemanamespace"), Context.DL("entityname"), PropertyDefinitions, ODataVersion, DateFormat, DateTimeFormat, DateTimeOffsetFormat, TimezoneConversion, "update");
+					pd = ODataFormatter.BuildEntryXml(outputTables, link, "", Context.GetVariable("schemanamespace"), Context.GetVariable("entityname"), PropertyDefinitions, ODataVersion, DateFormat, DateTimeFormat, DateTimeOffsetFormat, TimezoneConversion, "update");
 				} else {
-					pd = ODataFormatter.BuildJsonEntry("", link, "", Context.DL("schemanamespace"), Context.DL("entityname"), PropertyDefinitions, ODataVersion, DateFormat, DateTimeFormat, DateTimeOffsetFormat, StringHelper.ToBool(Context.DL("excludeType"), false), TimezoneConversion, "insert");
+					pd = ODataFormatter.BuildJsonEntry("", link, "", Context.GetVariable("schemanamespace"), Context.GetVariable("entityname"), PropertyDefinitions, ODataVersion, DateFormat, DateTimeFormat, DateTimeOffsetFormat, StringHelper.ToBool(Context.GetVariable("excludeType"), false), TimezoneConversion, "insert");
 				}
 			}
 
@@ -475,13 +475,13 @@ namespace ODataProvider {
 
 			//Else send the message to print the response columns.
 			Context.SetProperty("success", "true");
-			Context.SetProperty("id", Context.DL("id"));
+			Context.SetProperty("id", Context.GetVariable("id"));
 			Context.PushResult();
 		}
 		
 		/// <param name="httpmethod"></param>
 		public void DeleteEntity(string httpmethod) {
-			setEncoding(Context.DL("charset"));
+			setEncoding(Context.GetVariable("charset"));
 			HttpRequest rText = new HttpRequest(Context.GetVariables());
 			string outputTables = "";
 			
@@ -494,14 +494,14 @@ namespace ODataProvider {
 			
 			//Construct the url
 			
-			if (!StringHelper.GD(Context.DL("id"))) {
-				outputTables = ValidateURL(Context.DL("id"));
+			if (!StringHelper.GD(Context.GetVariable("id"))) {
+				outputTables = ValidateURL(Context.GetVariable("id"));
 			} else {
 				throw new ClientException("You must specify the id in order to perform a delete operation.");
 			}
 			
-			if (!StringHelper.GD(Context.DL("customurlparams"))) {
-				outputTables = outputTables + "?" + Context.DL("customurlparams");
+			if (!StringHelper.GD(Context.GetVariable("customurlparams"))) {
+				outputTables = outputTables + "?" + Context.GetVariable("customurlparams");
 			}
 
 			AddAuthHeader(rText, outputTables);
@@ -510,13 +510,13 @@ namespace ODataProvider {
 
 			bool useeTags = true;
 
-			if (!StringHelper.GD(Context.DL("useetags"))) {
-				useeTags = BooleanParser.IsTrue(Context.DL("useetags"));
+			if (!StringHelper.GD(Context.GetVariable("useetags"))) {
+				useeTags = BooleanParser.IsTrue(Context.GetVariable("useetags"));
 			}
 
 			if (useeTags) {
-				if (!StringHelper.GD(Context.DL("etag"))) {
-					rText.W("If-Match", Context.DL("etag"));
+				if (!StringHelper.GD(Context.GetVariable("etag"))) {
+					rText.W("If-Match", Context.GetVariable("etag"));
 				} else {
 					rText.W("If-Match", "*");
 				}
@@ -542,17 +542,17 @@ namespace ODataProvider {
 				// them.
 				outputTables = this.ServiceRoot + (this.ServiceRoot.EndsWith("/") ? "" : "/") + "$batch";
 			} else {
-				outputTables = Context.DL("url") + (Context.DL("url").EndsWith("/") ? "" : "/") + "$batch";
+				outputTables = Context.GetVariable("url") + (Context.GetVariable("url").EndsWith("/") ? "" : "/") + "$batch";
 			}
 
 			//Add additional URL parameters here like $format
-			if (!StringHelper.GD(Context.DL("customurlparams"))) {
-				outputTables = outputTables + "?" + Context.DL("customurlparams");
+			if (!StringHelper.GD(Context.GetVariable("customurlparams"))) {
+				outputTables = outputTables + "?" + Context.GetVariable("customurlparams");
 			}
 
 			bool continueOnError = false;
-			if (!StringHelper.GD(Context.DL("continueonerror"))) {
-				continueOnError = StringHelper.ToBool(Context.DL("continueonerror"), false);
+			if (!StringHelper.GD(Context.GetVariable("continueonerror"))) {
+				continueOnError = StringHelper.ToBool(Context.GetVariable("continueonerror"), false);
 			}
 
 			AddODataVersion(rText);
@@ -563,9 +563,9 @@ namespace ODataProvider {
 				rText.W("Prefer", "odata.continue-on-error=\"true\"");
 			}
 
-			string batchPostData = Context.DL("postdata");
+			string batchPostData = Context.GetVariable("postdata");
 			
-			string batchId = Context.DL("batchid");
+			string batchId = Context.GetVariable("batchid");
 
 			//Add a batch specific content-type
 			rText.lJ("multipart/mixed; boundary=batch_" + batchId);
@@ -640,9 +640,9 @@ namespace ODataProvider {
 		/// </summary>
 		/// <param name="url"></param>
 		public void InvokeOperation(string url) {
-			setEncoding(Context.DL("charset"));
+			setEncoding(Context.GetVariable("charset"));
 			HttpRequest rText = new HttpRequest(Context.GetVariables());
-			string httpmethod = Context.DL("httpmethod");
+			string httpmethod = Context.GetVariable("httpmethod");
 
 			//Now we will actually pull down the resource
 			//add header information
@@ -652,7 +652,7 @@ namespace ODataProvider {
 
 			//And POST DATA
 			url = StringHelper.Replace(url, "&apos;", "'");
-			string pd = Context.DL("postdata");
+			string pd = Context.GetVariable("postdata");
 			if (StringHelper.GD(pd))
 				pd = "";
 
@@ -730,7 +730,7 @@ namespace ODataProvider {
 		}
 
 		public void AddLink(string url, string resourceurl, string resourcename) {
-			setEncoding(Context.DL("charset"));
+			setEncoding(Context.GetVariable("charset"));
 			HttpRequest rText = new HttpRequest(Context.GetVariables());
 			rText.lJ("application/xml");
 
@@ -740,13 +740,13 @@ namespace ODataProvider {
 				uri = url + resourcename + "/$ref/";
 			}
 			string httpmethod = "POST";
-			if (!StringHelper.GD(Context.DL("method"))) {
-				httpmethod = Context.DL("method");
+			if (!StringHelper.GD(Context.GetVariable("method"))) {
+				httpmethod = Context.GetVariable("method");
 			}
 
 			// "format" must be set, since ToLower is called on it directly; with neither json nor
 			// xml the body is empty.
-			PayloadFormat = Context.DL("format").ToLower();
+			PayloadFormat = Context.GetVariable("format").ToLower();
 			string postdata = "";
 			if (PayloadFormat.Contains("json")) {
 				rText.lJ("application/json");
@@ -770,7 +770,7 @@ namespace ODataProvider {
 		}
 
 		public void DeleteLink(string url, string resourcename) {
-			setEncoding(Context.DL("charset"));
+			setEncoding(Context.GetVariable("charset"));
 			HttpRequest rText = new HttpRequest(Context.GetVariables());
 
 			if (!url.EndsWith("/")) {
@@ -781,7 +781,7 @@ namespace ODataProvider {
 			if (ODataVersion >= 4) {
 				// In OData 4, the link to delete is picked with "?$id=" on the $ref of
 				// "destinationentityset"; with no resource name the whole $ref is deleted.
-				uri = url + Context.DL("destinationentityset") + "/$ref" + (StringHelper.GD(resourcename) ? "" : "?$id=" + resourcename);
+				uri = url + Context.GetVariable("destinationentityset") + "/$ref" + (StringHelper.GD(resourcename) ? "" : "?$id=" + resourcename);
 			}
 
 			rText.iO(uri);
@@ -819,24 +819,24 @@ namespace ODataProvider {
 
 			if (querytype.Equals("metadata")) {
 				queryString = outputTables + "$metadata";
-				if (!StringHelper.GD(Context.DL("customurlparams"))) {
-					queryString = queryString + "?" + Context.DL("customurlparams");
+				if (!StringHelper.GD(Context.GetVariable("customurlparams"))) {
+					queryString = queryString + "?" + Context.GetVariable("customurlparams");
 				}
 			} else if (querytype.Equals("insert")) {
-				queryString = outputTables + StringHelper.UrlEncode(Context.DL("entityset"));
-				if (!StringHelper.GD(Context.DL("customurlparams"))) {
-					queryString = queryString + "?" + Context.DL("customurlparams");
+				queryString = outputTables + StringHelper.UrlEncode(Context.GetVariable("entityset"));
+				if (!StringHelper.GD(Context.GetVariable("customurlparams"))) {
+					queryString = queryString + "?" + Context.GetVariable("customurlparams");
 				}
 			} else if (querytype.Equals("search") || querytype.Equals("id") || querytype.Equals("entityhref")) {
 
 				//If direct url is specified - return it
-				if (!StringHelper.GD(Context.DL("directurl"))) {
-					queryString = this.ValidateURL(Context.DL("directurl"));
+				if (!StringHelper.GD(Context.GetVariable("directurl"))) {
+					queryString = this.ValidateURL(Context.GetVariable("directurl"));
 				} else {
 					string prefix = "";
 					string expandClause = "";
-					if (!StringHelper.GD(Context.DL("expand"))) {
-						expandClause = Context.DL("expand");
+					if (!StringHelper.GD(Context.GetVariable("expand"))) {
+						expandClause = Context.GetVariable("expand");
 						// The code assumes an "Inline" prefix of 6 letters, and every further
 						// ",Inline" is removed, e.g. "InlineOrders,InlineItems" becomes
 						// "Orders,Items".
@@ -847,7 +847,7 @@ namespace ODataProvider {
 						}
 					}
 
-					string count = Context.DL("count");
+					string count = Context.GetVariable("count");
 
 					if (querytype.Equals("id")) {
 						prefix = outputTables + "?";
@@ -856,11 +856,11 @@ namespace ODataProvider {
 							prefix = outputTables;
 						} else {
 							//Here we will get the entityset and key:value pairs - this defines our query
-							if (StringHelper.GD(Context.DL("entityset"))) {
+							if (StringHelper.GD(Context.GetVariable("entityset"))) {
 								throw new ClientException("Either specify a directurl, or enter the entityset and url to the Odata services file.");
 							}
 
-							prefix = outputTables + StringHelper.UrlEncode(Context.DL("entityset"));
+							prefix = outputTables + StringHelper.UrlEncode(Context.GetVariable("entityset"));
 						}
 
 						// Count-only targets "{entityset}/$count" and, below, leaves out orderby,
@@ -884,36 +884,36 @@ namespace ODataProvider {
 
 						//BEGIN PROTOCOL PARAMS
 						//if apply was set and is not null
-						if (!StringHelper.GD(Context.DL("apply"))) {
-							prefix = prefix + "$apply=" + Context.DL("apply") + "&";
+						if (!StringHelper.GD(Context.GetVariable("apply"))) {
+							prefix = prefix + "$apply=" + Context.GetVariable("apply") + "&";
 						}
 
 						//if select was set and is not null
-						if (!StringHelper.GD(Context.DL("select"))) {
+						if (!StringHelper.GD(Context.GetVariable("select"))) {
 							//This is a workaround to address the limitations of having long URLs
-							if (Context.DL("select").Length < StringHelper.ToInt(Context.DL("maxselectlength"), 1000)) {
-								prefix = prefix + "$select=" + StringHelper.UrlEncode(StringHelper.Replace(Context.DL("select"), " ", "")) + "&";
+							if (Context.GetVariable("select").Length < StringHelper.ToInt(Context.GetVariable("maxselectlength"), 1000)) {
+								prefix = prefix + "$select=" + StringHelper.UrlEncode(StringHelper.Replace(Context.GetVariable("select"), " ", "")) + "&";
 							}
 						}
 
 						//if filter was set and is not null
-						if (!StringHelper.GD(Context.DL("filter"))) {
-							prefix = prefix + "$filter=" + StringHelper.UrlEncode(Context.DL("filter")) + "&";
+						if (!StringHelper.GD(Context.GetVariable("filter"))) {
+							prefix = prefix + "$filter=" + StringHelper.UrlEncode(Context.GetVariable("filter")) + "&";
 						}
 
 						//if orderby was set and is not null
-						if (!StringHelper.GD(Context.DL("orderby")) && !count.ToLower().Equals("countonly")) {
-							prefix = prefix + "$orderby=" + StringHelper.UrlEncode(Context.DL("orderby")) + "&";
+						if (!StringHelper.GD(Context.GetVariable("orderby")) && !count.ToLower().Equals("countonly")) {
+							prefix = prefix + "$orderby=" + StringHelper.UrlEncode(Context.GetVariable("orderby")) + "&";
 						}
 
 						//if skip was set and is not null
-						if (!StringHelper.GD(Context.DL("skip")) && !count.ToLower().Equals("countonly")) {
-							prefix = prefix + "$skip=" + StringHelper.UrlEncode(StringHelper.Replace(Context.DL("skip"), " ", "")) + "&";
+						if (!StringHelper.GD(Context.GetVariable("skip")) && !count.ToLower().Equals("countonly")) {
+							prefix = prefix + "$skip=" + StringHelper.UrlEncode(StringHelper.Replace(Context.GetVariable("skip"), " ", "")) + "&";
 						}
 
 						//if top was set and is not null
-						if (!StringHelper.GD(Context.DL("top")) && !count.ToLower().Equals("countonly")) {
-							prefix = prefix + "$top=" + StringHelper.UrlEncode(StringHelper.Replace(Context.DL("top"), " ", "")) + "&";
+						if (!StringHelper.GD(Context.GetVariable("top")) && !count.ToLower().Equals("countonly")) {
+							prefix = prefix + "$top=" + StringHelper.UrlEncode(StringHelper.Replace(Context.GetVariable("top"), " ", "")) + "&";
 						}
 					}
 					//Expand clause valid even if using idtype search method
@@ -922,8 +922,8 @@ namespace ODataProvider {
 					}
 
 					//Other URL params if needed - make sure it starts with a &
-					if (!StringHelper.GD(Context.DL("customqueryoptions"))) {
-						string custom = Context.DL("customqueryoptions");
+					if (!StringHelper.GD(Context.GetVariable("customqueryoptions"))) {
+						string custom = Context.GetVariable("customqueryoptions");
 						if (custom.StartsWith("&")) {
 							custom = TextHelper.Substring(custom, 1, custom.Length - 1);
 						}
@@ -932,12 +932,12 @@ namespace ODataProvider {
 
 					// "customurlparams" and "skiptoken" are added as given with no '&' in front,
 					// so they must supply their own separator.
-					if (!StringHelper.GD(Context.DL("customurlparams"))) {
-						prefix += Context.DL("customurlparams");
+					if (!StringHelper.GD(Context.GetVariable("customurlparams"))) {
+						prefix += Context.GetVariable("customurlparams");
 					}
 
-					if (!StringHelper.GD(Context.DL("skiptoken"))) {
-						prefix += Context.DL("skiptoken");
+					if (!StringHelper.GD(Context.GetVariable("skiptoken"))) {
+						prefix += Context.GetVariable("skiptoken");
 					}
 
 					// Each option ends in '&'; the last one is cut, e.g. "Items?$top=5&" becomes
@@ -957,7 +957,7 @@ namespace ODataProvider {
 			// SharePoint Online writes need a form digest: "/_api/contextinfo" is requested, and
 			// its FormDigestValue is sent as X-RequestDigest. The request URL is restored before
 			// the real call.
-			if (StringHelper.ToBool(Context.DL("usesponlineauth"), false) && url.IndexOf("/_api/") > -1) {				
+			if (StringHelper.ToBool(Context.GetVariable("usesponlineauth"), false) && url.IndexOf("/_api/") > -1) {				
 				string cutIndex = TextHelper.Substring(url, 0, url.IndexOf("/_api/") + 6);
 				string origUrl = rText.eY();
 				rText.iO(cutIndex + "contextinfo");
@@ -981,7 +981,7 @@ namespace ODataProvider {
 			
 			HttpResponseHandler dmxp = null;
 			try {
-				bool hasToken = !StringHelper.GD(Context.DL("token")) || !StringHelper.GD(Context.DL("oauthaccesstoken"));
+				bool hasToken = !StringHelper.GD(Context.GetVariable("token")) || !StringHelper.GD(Context.GetVariable("oauthaccesstoken"));
 				if (hasToken) {
 					BuilderState attributes = this.Context.CreateItem();
 					StringHelper.jL(Context.GetVariables(), attributes, false);
@@ -993,7 +993,7 @@ namespace ODataProvider {
 					// asked.
 					rText.W("Authorization", OAuthFlow.BuildSignedUrl(rauto, "POST", oDataConnectionString));
 					if (restVerb.Equals("GET")) {
-						bool tokenToLower = StringHelper.ToBool(Context.DL("UseLowerCaseForBearerToken"), false);
+						bool tokenToLower = StringHelper.ToBool(Context.GetVariable("UseLowerCaseForBearerToken"), false);
 						string tokenString = OAuthFlow.BuildSignedUrl(rauto, "GET", oDataConnectionString);
 						if (tokenToLower && tokenString.StartsWith("Bearer")) {
 							tokenString = "b" + TextHelper.Substring(tokenString, 1);
@@ -1007,17 +1007,17 @@ namespace ODataProvider {
 				bot.SetRequestBody(postdata);
 				
 				if (rlog != null) {
-					if (StringHelper.ToBool(Context.DL("addHeadersToOutput"), false)) {
+					if (StringHelper.ToBool(Context.GetVariable("addHeadersToOutput"), false)) {
 						//add the header information to the connection's output
 						rlog.tv(true);
 						rlog.tJ(bot);
 						rlog.tD(oDataConnectionString);
 					}
 					//now create the output
-					dmxp = new HttpResponseHandler(rlog, bot, this.Context.DL("requireheader"));					
+					dmxp = new HttpResponseHandler(rlog, bot, this.Context.GetVariable("requireheader"));					
 					dmxp.SetEncoding(Charset);
 				}
-				string count = this.Context.DL("count");
+				string count = this.Context.GetVariable("count");
 
 				//check to see if we are only supposed to return the count:
 				if (!StringHelper.GD(count) && count.ToLower().Equals("countonly")) {
@@ -1025,7 +1025,7 @@ namespace ODataProvider {
 					rtnBot.Payload = cGX.h(bot, restVerb);
 				} else if (outputAsString) {
 					HttpExecutor cGX = new HttpExecutor();
-					rtnBot.Text = cGX.m(bot, restVerb, Context.DL("charset"));
+					rtnBot.Text = cGX.m(bot, restVerb, Context.GetVariable("charset"));
 				} else {
 					bot.ExecuteMethod(restVerb);
 				}
@@ -1083,7 +1083,7 @@ namespace ODataProvider {
 		/// <param name="con"></param>
 		/// <returns></returns>
 		private string GetLink(CommandArguments con) {
-			return (!StringHelper.GD(con.DL("link")) ? con.DL("link") : "");
+			return (!StringHelper.GD(con.GetVariable("link")) ? con.GetVariable("link") : "");
 		}
 		#endregion
 
@@ -1195,7 +1195,7 @@ namespace ODataProvider {
 
 		/// <param name="rText"></param>
 		private void AddResponseHeader(HttpRequest rText) {
-			if (StringHelper.ToBool(Context.DL("appendAcceptHeader"), true)) {
+			if (StringHelper.ToBool(Context.GetVariable("appendAcceptHeader"), true)) {
 				if (this.PayloadFormat.Equals("ATOM") || this.PayloadFormat.Equals("XML")) {
 					rText.W("accept", "application/atom+xml,application/atomsvc+xml,application/xml");
 				} else {
@@ -1266,11 +1266,11 @@ namespace ODataProvider {
 
 		protected internal void WriteLog(int logLevel, string message) {
 			// Logging needs both a log file and a verbosity at least as high as the message level.
-			if (StringHelper.GD(Context.DL("logfile")) || StringHelper.GD(Context.DL("verbosity")) || StringHelper.ToInt(Context.DL("verbosity"), 1) < logLevel) {
+			if (StringHelper.GD(Context.GetVariable("logfile")) || StringHelper.GD(Context.GetVariable("verbosity")) || StringHelper.ToInt(Context.GetVariable("verbosity"), 1) < logLevel) {
 				return;
 			}
-			Logger nlog = Logger.V(Context.DL("logfile"));
-			nlog.a(StringHelper.ToInt(Context.DL("verbosity"), 1), message);
+			Logger nlog = Logger.V(Context.GetVariable("logfile"));
+			nlog.a(StringHelper.ToInt(Context.GetVariable("verbosity"), 1), message);
 
 		}
 

@@ -7,15 +7,15 @@ namespace ODataProvider
 
         protected internal void ApplyCommonSettings(CommandArguments args)
         {
-            bool flag = StringHelper.GD(args.DL("odataversion"));
+            bool flag = StringHelper.GD(args.GetVariable("odataversion"));
             if (!flag)
             {
-                this.helper.SetODataVersion(args.DL("odataversion"));
+                this.helper.SetODataVersion(args.GetVariable("odataversion"));
             }
-            flag = StringHelper.GD(args.DL("format"));
+            flag = StringHelper.GD(args.GetVariable("format"));
             if (!flag)
             {
-                this.helper.SetPayloadFormat(args.DL("format"));
+                this.helper.SetPayloadFormat(args.GetVariable("format"));
             }
         }
 

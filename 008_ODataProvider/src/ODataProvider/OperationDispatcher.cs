@@ -12,7 +12,7 @@ namespace ODataProvider {
         public void Execute(CommandArguments args) {
             this.Initialize(args);
             SsoAuthenticator.ConfigureSsoCookie(this.Connection, args, this.RequestData);
-            string operationName = args.DL("operationName");
+            string operationName = args.GetVariable("operationName");
             // Both getting and refreshing an OAuth access token go to the same request operation.
             bool flag = !StringHelper.EqualsIgnoreCase(operationName, "GetOAuthAccessToken");
             if (!flag) {

@@ -15,8 +15,8 @@ internal class RefreshOAuthToken : ConnectionCommandBase,IRequestEvents {
     auth = OAuthAuthorizeAction.BuildAuthorization(args);
     try {
       auth.SetGrantType("refresh");
-      host = OAuthAuthorizeAction.ExtractHost(args.DL("siteURL"));
-      String realm = OAuthAuthorizeAction.ExtractRealm(args,args.DL("siteURL"));
+      host = OAuthAuthorizeAction.ExtractHost(args.GetVariable("siteURL"));
+      String realm = OAuthAuthorizeAction.ExtractRealm(args,args.GetVariable("siteURL"));
       // Host and realm are both checked before use, since each is built into the token URL and the
       // parameters.
       if (StringHelper.GD(host)) {
@@ -30,11 +30,11 @@ internal class RefreshOAuthToken : ConnectionCommandBase,IRequestEvents {
       parameters = new NameValueStore();
       // Both client_id and resource carry the "@realm" suffix, e.g. client "abc@r1" and resource
       // ".../host@r1".
-      parameters.s("client_id", args.DL("client_id")+"@"+realm);
+      parameters.s("client_id", args.GetVariable("client_id")+"@"+realm);
       parameters.s("resource",""+OAuthAuthorizeAction.SharePointResourceId+"/"+host+"@"+realm);
     }
       auth.SetExtraParameters(parameters);
-      auth.SetRefreshToken(args.DL("oauthrefreshtoken"));
+      auth.SetRefreshToken(args.GetVariable("oauthrefreshtoken"));
       OAuthFlow.DispatchTokenRequest(auth,args,true,0);
       // Tokens are saved only after the request succeeds.
       OAuthAuthorizeAction.SaveTokens(args,auth);

@@ -10,7 +10,7 @@ namespace ODataProvider
         {
             this.helper = new ODataService(args);
             this.ApplyCommonSettings(args);
-            this.helper.DeleteLink(args.DL("sourceid"), args.DL("destinationid"));
+            this.helper.DeleteLink(args.GetVariable("sourceid"), args.GetVariable("destinationid"));
         }
 
         public String Describe()

@@ -108,26 +108,26 @@ internal abstract class RequestBase : ProtocolBase
 		protected internal void Configure(CommandArguments args)
 		{
 			Parameters = args;
-			Url = args.DL("url");
+			Url = args.GetVariable("url");
 			if (Url != null)
 			{
 				// Only http and https urls are accepted.
 				if (!Url.ToLower().StartsWith("http://") && !Url.ToLower().StartsWith("https://"))
 					throw (ErrorFactory2.Create("HttpException", "The url must begin with http:// or https://"));
 			}
-			User = args.DL("user");
-			Password = args.DL("password");
-			DefaultValue = args.DL("");
-			KerberosSpn = args.DL("kerberosspn");
-			KerberosRealm = args.DL("kerberosrealm");
-			KerberosKdc = args.DL("kerberoskdc");
+			User = args.GetVariable("user");
+			Password = args.GetVariable("password");
+			DefaultValue = args.GetVariable("");
+			KerberosSpn = args.GetVariable("kerberosspn");
+			KerberosRealm = args.GetVariable("kerberosrealm");
+			KerberosKdc = args.GetVariable("kerberoskdc");
 			string[] cookieKeys = Parameters.GetVariables().Do("cookie:*");
 			if (cookieKeys != null)
 			{
 				for (int index = 0; index < cookieKeys.Length; index++)
 				{
 					string key = cookieKeys[index];
-					this.Cookies.s(TextHelper.Substring(key, 7), Parameters.DL(key));
+					this.Cookies.s(TextHelper.Substring(key, 7), Parameters.GetVariable(key));
 				}
 			}
 			if (args.GetVariableIndex("internalconfig") > 0)
@@ -139,7 +139,7 @@ internal abstract class RequestBase : ProtocolBase
 					InternalConfig[index] = args.GetVariableAt("internalconfig", index);
 				}
 			}
-			RecordToFile = args.DL("recordtofile");
+			RecordToFile = args.GetVariable("recordtofile");
 			if (args.GetVariableIndex("header:name") > 0)
 			{
 				int nameCount = args.GetVariables().DM("header:name");
@@ -159,13 +159,13 @@ internal abstract class RequestBase : ProtocolBase
 					Headers.s(name, value);
 				}
 			}
-			string timeout = args.DL("timeout");
+			string timeout = args.GetVariable("timeout");
 			if (!StringHelper.GD(timeout))
 			{
 				this.Timeout = StringHelper.e(args, "timeout", "http");
 			}
-			ProxyServer = args.DL("proxy_server");
-			ProxyAuto = args.DL("proxy_auto");
+			ProxyServer = args.GetVariable("proxy_server");
+			ProxyAuto = args.GetVariable("proxy_auto");
 			if (StringHelper.GD(ProxyAuto))
 			{
 				ProxyAuto = "false";
@@ -178,61 +178,61 @@ internal abstract class RequestBase : ProtocolBase
 			else
 			{
 				this.ProxyPort = StringHelper.e(args, "proxy_port", "http");
-				ProxyUser = args.DL("proxy_user");
-				ProxyPassword = args.DL("proxy_password");
-				ProxyAuthToken = args.DL("proxy_authtoken");
-				ProxyDefault = args.DL("");
-				string sslType = args.DL("proxy_ssltype");
+				ProxyUser = args.GetVariable("proxy_user");
+				ProxyPassword = args.GetVariable("proxy_password");
+				ProxyAuthToken = args.GetVariable("proxy_authtoken");
+				ProxyDefault = args.GetVariable("");
+				string sslType = args.GetVariable("proxy_ssltype");
 				if (sslType != null)
 				{
 					ProxySslType = sslType;
 				}
 			}
-			string firewallServer = args.DL("firewall_server");
+			string firewallServer = args.GetVariable("firewall_server");
 			this.SetFirewallServer(firewallServer);
 			if (!StringHelper.GD(firewallServer))
 			{
 				this.SetFirewallPort(StringHelper.e(args, "firewall_port", "http"));
-				SetFirewallUser(args.DL("firewall_user"));
-				this.SetFirewallPassword(args.DL("firewall_password"));
-				this.SetFirewallType(args.DL("firewall_type"));
+				SetFirewallUser(args.GetVariable("firewall_user"));
+				this.SetFirewallPassword(args.GetVariable("firewall_password"));
+				this.SetFirewallType(args.GetVariable("firewall_type"));
 			}
-			Method = args.DL("method");
-			string followRedirects = args.DL("followredirects");
+			Method = args.GetVariable("method");
+			string followRedirects = args.GetVariable("followredirects");
 			if (StringHelper.GD(followRedirects))
 			{
 				FollowRedirects = true;
 			}
 			else
 			{
-				FollowRedirects = BooleanParser.IsTrue(args.DL("followredirects"));
+				FollowRedirects = BooleanParser.IsTrue(args.GetVariable("followredirects"));
 			}
-			IfModifiedSince = args.DL("ifmodifiedsince");
-			ContentType = args.DL("contenttype");
-			this.SetBody(args.DL("data"));
-			SetHttpVersion(args.DL(""));
-			EncodingType = args.DL("enctype");
+			IfModifiedSince = args.GetVariable("ifmodifiedsince");
+			ContentType = args.GetVariable("contenttype");
+			this.SetBody(args.GetVariable("data"));
+			SetHttpVersion(args.GetVariable(""));
+			EncodingType = args.GetVariable("enctype");
 			if (StringHelper.GD(EncodingType))
 			{
 				EncodingType = "URL";
 			}
-			string referer = args.DL("referer");
+			string referer = args.GetVariable("referer");
 			if (!StringHelper.GD(referer))
 			{
 				Referer = referer;
 			}
-			string charset = args.DL("charset");
+			string charset = args.GetVariable("charset");
 			if (!StringHelper.GD(charset))
 			{
 				Charset = charset;
 			}
-			if (!StringHelper.GD(args.DL("verbosity")))
+			if (!StringHelper.GD(args.GetVariable("verbosity")))
 			{
-				LogFile = args.DL("logfile");
-				Verbosity = StringHelper.ToInt(args.DL("verbosity"), 1);
-				ConnectionId = args.DL("connectionid");
+				LogFile = args.GetVariable("logfile");
+				Verbosity = StringHelper.ToInt(args.GetVariable("verbosity"), 1);
+				ConnectionId = args.GetVariable("connectionid");
 			}
-			UseManagedSecurityApi = StringHelper.ToBool(args.DL("UseManagedSecurityAPI"), false);
+			UseManagedSecurityApi = StringHelper.ToBool(args.GetVariable("UseManagedSecurityAPI"), false);
 		}
 		public void AddFormField(string name, string value)
 		{

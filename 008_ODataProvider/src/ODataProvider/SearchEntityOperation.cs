@@ -10,10 +10,10 @@ internal class SearchEntityOperation : ODataRequestBuilder, ConnectionCommandBas
 
   public void ExecuteSearch(CommandArguments args) {
     ConnectionCommandBase operation = null;
-    operationName = Context.DL("operationname");
-    string name = Context.DL("operationname");
+    operationName = Context.GetVariable("operationname");
+    string name = Context.GetVariable("operationname");
     if(name.Equals("odataSearch")) operation = new UrlTypeOperation();
-    string sourceTable = Context.DL("sourcetable");
+    string sourceTable = Context.GetVariable("sourcetable");
     if(!StringHelper.GD(sourceTable)) {
       RequestData.AI("id", FormatEntityId(null, sourceTable, GetODataVersionNumber(), false, RequestData, ""));
     }

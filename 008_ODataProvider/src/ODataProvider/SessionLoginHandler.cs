@@ -7,13 +7,13 @@ namespace ODataProvider
 	{
 		public new void Execute(CommandArguments sm)
 		{
-			string url = sm.DL("url");
+			string url = sm.GetVariable("url");
 			if (url != null && !url.EndsWith("/"))
 				url += "/";
 
 			url += "Login";
 
-			string[] loginValues = new string[] { StringHelper.QuoteJson(sm.DL("companydb") ?? ""), StringHelper.QuoteJson(sm.DL("user") ?? ""), StringHelper.QuoteJson(sm.DL("password") ?? "") };
+			string[] loginValues = new string[] { StringHelper.QuoteJson(sm.GetVariable("companydb") ?? ""), StringHelper.QuoteJson(sm.GetVariable("user") ?? ""), StringHelper.QuoteJson(sm.GetVariable("password") ?? "") };
 			this.SendRequest(sm, "{" + StringHelper.Format("\"CompanyDB\": {0}, \"UserName\": {1}, \"Password\": {2}", loginValues) + "}", "POST", url, null, false, true);
 
 

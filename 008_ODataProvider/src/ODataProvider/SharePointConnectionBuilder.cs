@@ -7,11 +7,11 @@ namespace ODataProvider
     static NameValueStore listTemplateIds;
     public static void WriteBaseOptions(CommandArguments args, DocumentBatch client)
     {
-      client.Js(ODataProvider.SharePointConnectionBuilder.AppendSubsite(args.DL("siteurl"), args.DL("_subsite")));
-      client.Jr((int)ODataProvider.BooleanParser.ParseLong(args.DL("timeout")));
-      client.JX(args.DL("user"));
-      client.W(args.DL("password"));
-      string ssoDomain = args.DL("ssodomain");
+      client.Js(ODataProvider.SharePointConnectionBuilder.AppendSubsite(args.GetVariable("siteurl"), args.GetVariable("_subsite")));
+      client.Jr((int)ODataProvider.BooleanParser.ParseLong(args.GetVariable("timeout")));
+      client.JX(args.GetVariable("user"));
+      client.W(args.GetVariable("password"));
+      string ssoDomain = args.GetVariable("ssodomain");
       int verbosity;
       string recordFile, authScheme, kerberosSpn, edition;
       bool useSso;
@@ -25,7 +25,7 @@ namespace ODataProvider
       {
         client.JP("SSODomain=" + ssoDomain);
       }
-      verbosity = ODataProvider.StringHelper.ToInt(args.DL("verbosity"), 0);
+      verbosity = ODataProvider.StringHelper.ToInt(args.GetVariable("verbosity"), 0);
       try
       {
         client.JP("LogLevel=" + ODataProvider.SharePointConnectionBuilder.MapLogLevel(verbosity));
@@ -33,7 +33,7 @@ namespace ODataProvider
       catch (Exception)
       {
       }
-      recordFile = args.DL("recordtofile");
+      recordFile = args.GetVariable("recordtofile");
       skip = ODataProvider.StringHelper.GD(recordFile);
       if (!skip)
       {
@@ -41,7 +41,7 @@ namespace ODataProvider
       }
       client.JP("UserAgent=EvdeFen Data Provider Engine - www.evdefen.com - Accepts: gzip");
       client.JP("SSLIncludeCertChain=True");
-      authScheme = !ODataProvider.StringHelper.GD(args.DL("authscheme")) ? args.DL("authscheme").ToLower() : "none";
+      authScheme = !ODataProvider.StringHelper.GD(args.GetVariable("authscheme")) ? args.GetVariable("authscheme").ToLower() : "none";
       skip = !authScheme.Equals("basic");
       if (!skip)
       {
@@ -98,27 +98,27 @@ namespace ODataProvider
           }
         }
       }
-      skip = ODataProvider.StringHelper.GD(args.DL("accesstoken"));
+      skip = ODataProvider.StringHelper.GD(args.GetVariable("accesstoken"));
       if (!skip)
       {
-        client.JP("Authorization=" + args.DL("accesstoken"));
+        client.JP("Authorization=" + args.GetVariable("accesstoken"));
       }
-      skip = ODataProvider.StringHelper.GD(args.DL("kerberostoken"));
+      skip = ODataProvider.StringHelper.GD(args.GetVariable("kerberostoken"));
       if (!skip)
       {
-        client.JP("KerberosToken=" + args.DL("kerberostoken"));
+        client.JP("KerberosToken=" + args.GetVariable("kerberostoken"));
       }
-      kerberosSpn = args.DL("kerberosspn");
+      kerberosSpn = args.GetVariable("kerberosspn");
       skip = ODataProvider.StringHelper.GD(kerberosSpn);
       if (!skip)
       {
         client.JP("KerberosSPN=\"" + kerberosSpn + "\"");
       }
-      edition = args.DL("edition");
+      edition = args.GetVariable("edition");
       skip = ODataProvider.StringHelper.GD(edition) || (!edition.Equals("sharepointonline") && !edition.Equals("online"));
       if (!skip)
       {
-        useSso = ODataProvider.StringHelper.ToBool(args.DL("usesso"), false);
+        useSso = ODataProvider.StringHelper.ToBool(args.GetVariable("usesso"), false);
         skip = !useSso;
         if (!skip)
         {
@@ -127,27 +127,27 @@ namespace ODataProvider
         }
         client.r(7);
       }
-      cookies = args.DL("cookies");
+      cookies = args.GetVariable("cookies");
       skip = ODataProvider.StringHelper.GD(cookies);
       if (!skip)
       {
         skip = !cookies.Equals("*");
         if (!skip)
         {
-          cookies = ODataProvider.SharePointConnectionBuilder.GetSecurityCookies(args.DL("siteurl"));
+          cookies = ODataProvider.SharePointConnectionBuilder.GetSecurityCookies(args.GetVariable("siteurl"));
         }
         client.JP("SPOnlineSecurityCookies=" + cookies);
       }
-      firewallServer = args.DL("firewall_server");
+      firewallServer = args.GetVariable("firewall_server");
       skip = ODataProvider.StringHelper.GD(firewallServer);
       if (!skip)
       {
         client.s();
-        client.b(args.DL("firewall_server"));
-        client.Y((int)ODataProvider.BooleanParser.ParseLong(args.DL("firewall_port")));
-        client.c(args.DL("firewall_user"));
-        client.i(args.DL("firewall_password"));
-        firewallType = args.DL("firewall_type").ToUpper();
+        client.b(args.GetVariable("firewall_server"));
+        client.Y((int)ODataProvider.BooleanParser.ParseLong(args.GetVariable("firewall_port")));
+        client.c(args.GetVariable("firewall_user"));
+        client.i(args.GetVariable("firewall_password"));
+        firewallType = args.GetVariable("firewall_type").ToUpper();
         skip = !firewallType.Equals("TUNNEL");
         if (!skip)
         {
@@ -170,26 +170,26 @@ namespace ODataProvider
           }
         }
       }
-      proxyServer = args.DL("proxy_server");
+      proxyServer = args.GetVariable("proxy_server");
       skip = ODataProvider.StringHelper.GD(proxyServer);
       if (!skip)
       {
         client.X();
-        client.q(args.DL("proxy_server"));
-        client.P((int)ODataProvider.BooleanParser.ParseLong(args.DL("proxy_port")));
-        client.Z(args.DL("proxy_user"));
-        client.u(args.DL("proxy_password"));
+        client.q(args.GetVariable("proxy_server"));
+        client.P((int)ODataProvider.BooleanParser.ParseLong(args.GetVariable("proxy_port")));
+        client.Z(args.GetVariable("proxy_user"));
+        client.u(args.GetVariable("proxy_password"));
         client.a(ODataProvider.SharePointConnectionBuilder.GetProxySslType(args));
-        skip = ODataProvider.StringHelper.GD(args.DL("proxy_exceptions"));
+        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_exceptions"));
         if (!skip)
         {
-          client.JP("ProxyExceptionsList=" + args.DL("proxy_exceptions"));
+          client.JP("ProxyExceptionsList=" + args.GetVariable("proxy_exceptions"));
         }
         proxyAuthScheme = "";
-        skip = ODataProvider.StringHelper.GD(args.DL("proxy_authscheme"));
+        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_authscheme"));
         if (!skip)
         {
-          proxyAuthScheme = args.DL("proxy_authscheme").ToLower();
+          proxyAuthScheme = args.GetVariable("proxy_authscheme").ToLower();
         }
         skip = !proxyAuthScheme.Equals("basic");
         if (!skip)
@@ -239,24 +239,24 @@ namespace ODataProvider
       }
       else
       {
-        skip = ODataProvider.StringHelper.GD(args.DL("proxy_auto"));
+        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_auto"));
         if (!skip)
         {
-          proxyAuto = ODataProvider.StringHelper.ToBool(args.DL("proxy_auto"), false);
+          proxyAuto = ODataProvider.StringHelper.ToBool(args.GetVariable("proxy_auto"), false);
           client.m(proxyAuto);
         }
       }
-      skip = ODataProvider.StringHelper.GD(args.DL("SSLClientCert"));
+      skip = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCert"));
       if (!skip)
       {
-        certType = ODataProvider.StringHelper.WY(args.DL("SSLClientCertType"));
-        certStore = args.DL("SSLClientCert");
-        certPassword = ODataProvider.StringHelper.GD(args.DL("SSLClientCertPassword")) ? "" : args.DL("SSLClientCertPassword");
-        certSubject = ODataProvider.StringHelper.GD(args.DL("SSLClientCertSubject")) ? "*" : args.DL("SSLClientCertSubject");
+        certType = ODataProvider.StringHelper.WY(args.GetVariable("SSLClientCertType"));
+        certStore = args.GetVariable("SSLClientCert");
+        certPassword = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCertPassword")) ? "" : args.GetVariable("SSLClientCertPassword");
+        certSubject = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCertSubject")) ? "*" : args.GetVariable("SSLClientCertSubject");
         skip = !(certType == -1);
         if (!skip)
         {
-          throw new ODataProvider.ClientException("The SSLClientCertType value '" + args.DL("SSLClientCertType") + "' is invalid.");
+          throw new ODataProvider.ClientException("The SSLClientCertType value '" + args.GetVariable("SSLClientCertType") + "' is invalid.");
         }
         client.u(certType, certStore, certPassword, certSubject);
       }
@@ -272,11 +272,11 @@ namespace ODataProvider
     }
     public static void WriteOptionsPrefixed(CommandArguments args, DirectoryBatch client)
     {
-      client.pq(ODataProvider.SharePointConnectionBuilder.AppendSubsite(args.DL("siteurl"), args.DL("_subsite")));
-      client.pu((int)ODataProvider.BooleanParser.ParseLong(args.DL("timeout")));
-      client.pl(args.DL("user"));
-      client.X(args.DL("password"));
-      string ssoDomain = args.DL("ssodomain");
+      client.pq(ODataProvider.SharePointConnectionBuilder.AppendSubsite(args.GetVariable("siteurl"), args.GetVariable("_subsite")));
+      client.pu((int)ODataProvider.BooleanParser.ParseLong(args.GetVariable("timeout")));
+      client.pl(args.GetVariable("user"));
+      client.X(args.GetVariable("password"));
+      string ssoDomain = args.GetVariable("ssodomain");
       int verbosity;
       string recordFile, authScheme, kerberosSpn, edition;
       bool useSso;
@@ -290,7 +290,7 @@ namespace ODataProvider
       {
         client.pv("SSODomain=" + ssoDomain);
       }
-      verbosity = ODataProvider.StringHelper.ToInt(args.DL("verbosity"), 0);
+      verbosity = ODataProvider.StringHelper.ToInt(args.GetVariable("verbosity"), 0);
       try
       {
         client.pv("LogLevel=" + ODataProvider.SharePointConnectionBuilder.MapLogLevel(verbosity));
@@ -298,7 +298,7 @@ namespace ODataProvider
       catch (Exception)
       {
       }
-      recordFile = args.DL("recordtofile");
+      recordFile = args.GetVariable("recordtofile");
       skip = ODataProvider.StringHelper.GD(recordFile);
       if (!skip)
       {
@@ -306,7 +306,7 @@ namespace ODataProvider
       }
       client.pv("UserAgent=EvdeFen Data Provider Engine - www.evdefen.com - Accepts: gzip");
       client.pv("SSLIncludeCertChain=True");
-      authScheme = !ODataProvider.StringHelper.GD(args.DL("authscheme")) ? args.DL("authscheme").ToLower() : "none";
+      authScheme = !ODataProvider.StringHelper.GD(args.GetVariable("authscheme")) ? args.GetVariable("authscheme").ToLower() : "none";
       skip = !authScheme.Equals("basic");
       if (!skip)
       {
@@ -363,27 +363,27 @@ namespace ODataProvider
           }
         }
       }
-      skip = ODataProvider.StringHelper.GD(args.DL("accesstoken"));
+      skip = ODataProvider.StringHelper.GD(args.GetVariable("accesstoken"));
       if (!skip)
       {
-        client.pv("Authorization=" + args.DL("accesstoken"));
+        client.pv("Authorization=" + args.GetVariable("accesstoken"));
       }
-      skip = ODataProvider.StringHelper.GD(args.DL("kerberostoken"));
+      skip = ODataProvider.StringHelper.GD(args.GetVariable("kerberostoken"));
       if (!skip)
       {
-        client.pv("KerberosToken=" + args.DL("kerberostoken"));
+        client.pv("KerberosToken=" + args.GetVariable("kerberostoken"));
       }
-      kerberosSpn = args.DL("kerberosspn");
+      kerberosSpn = args.GetVariable("kerberosspn");
       skip = ODataProvider.StringHelper.GD(kerberosSpn);
       if (!skip)
       {
         client.pv("KerberosSPN=\"" + kerberosSpn + "\"");
       }
-      edition = args.DL("edition");
+      edition = args.GetVariable("edition");
       skip = ODataProvider.StringHelper.GD(edition) || (!edition.Equals("sharepointonline") && !edition.Equals("online"));
       if (!skip)
       {
-        useSso = ODataProvider.StringHelper.ToBool(args.DL("usesso"), false);
+        useSso = ODataProvider.StringHelper.ToBool(args.GetVariable("usesso"), false);
         skip = !useSso;
         if (!skip)
         {
@@ -392,27 +392,27 @@ namespace ODataProvider
         }
         client.O(7);
       }
-      cookies = args.DL("cookies");
+      cookies = args.GetVariable("cookies");
       skip = ODataProvider.StringHelper.GD(cookies);
       if (!skip)
       {
         skip = !cookies.Equals("*");
         if (!skip)
         {
-          cookies = ODataProvider.SharePointConnectionBuilder.GetSecurityCookies(args.DL("siteurl"));
+          cookies = ODataProvider.SharePointConnectionBuilder.GetSecurityCookies(args.GetVariable("siteurl"));
         }
         client.pv("SPOnlineSecurityCookies=" + cookies);
       }
-      firewallServer = args.DL("firewall_server");
+      firewallServer = args.GetVariable("firewall_server");
       skip = ODataProvider.StringHelper.GD(firewallServer);
       if (!skip)
       {
         client.s();
-        client.Y(args.DL("firewall_server"));
-        client.u((int)ODataProvider.BooleanParser.ParseLong(args.DL("firewall_port")));
-        client.q(args.DL("firewall_user"));
-        client.a(args.DL("firewall_password"));
-        firewallType = args.DL("firewall_type").ToUpper();
+        client.Y(args.GetVariable("firewall_server"));
+        client.u((int)ODataProvider.BooleanParser.ParseLong(args.GetVariable("firewall_port")));
+        client.q(args.GetVariable("firewall_user"));
+        client.a(args.GetVariable("firewall_password"));
+        firewallType = args.GetVariable("firewall_type").ToUpper();
         skip = !firewallType.Equals("TUNNEL");
         if (!skip)
         {
@@ -435,26 +435,26 @@ namespace ODataProvider
           }
         }
       }
-      proxyServer = args.DL("proxy_server");
+      proxyServer = args.GetVariable("proxy_server");
       skip = ODataProvider.StringHelper.GD(proxyServer);
       if (!skip)
       {
         client.c();
-        client.pn(args.DL("proxy_server"));
-        client.pW((int)ODataProvider.BooleanParser.ParseLong(args.DL("proxy_port")));
-        client.pY(args.DL("proxy_user"));
-        client.pS(args.DL("proxy_password"));
+        client.pn(args.GetVariable("proxy_server"));
+        client.pW((int)ODataProvider.BooleanParser.ParseLong(args.GetVariable("proxy_port")));
+        client.pY(args.GetVariable("proxy_user"));
+        client.pS(args.GetVariable("proxy_password"));
         client.pB(ODataProvider.SharePointConnectionBuilder.GetProxySslType(args));
-        skip = ODataProvider.StringHelper.GD(args.DL("proxy_exceptions"));
+        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_exceptions"));
         if (!skip)
         {
-          client.pv("ProxyExceptionsList=" + args.DL("proxy_exceptions"));
+          client.pv("ProxyExceptionsList=" + args.GetVariable("proxy_exceptions"));
         }
         proxyAuthScheme = "";
-        skip = ODataProvider.StringHelper.GD(args.DL("proxy_authscheme"));
+        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_authscheme"));
         if (!skip)
         {
-          proxyAuthScheme = args.DL("proxy_authscheme").ToLower();
+          proxyAuthScheme = args.GetVariable("proxy_authscheme").ToLower();
         }
         skip = !proxyAuthScheme.Equals("basic");
         if (!skip)
@@ -504,24 +504,24 @@ namespace ODataProvider
       }
       else
       {
-        skip = ODataProvider.StringHelper.GD(args.DL("proxy_auto"));
+        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_auto"));
         if (!skip)
         {
-          proxyAuto = ODataProvider.StringHelper.ToBool(args.DL("proxy_auto"), false);
+          proxyAuto = ODataProvider.StringHelper.ToBool(args.GetVariable("proxy_auto"), false);
           client.pp(proxyAuto);
         }
       }
-      skip = ODataProvider.StringHelper.GD(args.DL("SSLClientCert"));
+      skip = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCert"));
       if (!skip)
       {
-        certType = ODataProvider.StringHelper.WY(args.DL("SSLClientCertType"));
-        certStore = args.DL("SSLClientCert");
-        certPassword = ODataProvider.StringHelper.GD(args.DL("SSLClientCertPassword")) ? "" : args.DL("SSLClientCertPassword");
-        certSubject = ODataProvider.StringHelper.GD(args.DL("SSLClientCertSubject")) ? "*" : args.DL("SSLClientCertSubject");
+        certType = ODataProvider.StringHelper.WY(args.GetVariable("SSLClientCertType"));
+        certStore = args.GetVariable("SSLClientCert");
+        certPassword = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCertPassword")) ? "" : args.GetVariable("SSLClientCertPassword");
+        certSubject = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCertSubject")) ? "*" : args.GetVariable("SSLClientCertSubject");
         skip = !(certType == -1);
         if (!skip)
         {
-          throw new ODataProvider.ClientException("The SSLClientCertType value '" + args.DL("SSLClientCertType") + "' is invalid.");
+          throw new ODataProvider.ClientException("The SSLClientCertType value '" + args.GetVariable("SSLClientCertType") + "' is invalid.");
         }
         client.O(certType, certStore, certPassword, certSubject);
       }
@@ -537,11 +537,11 @@ namespace ODataProvider
     }
     public static void WriteOptionsPublic(CommandArguments args, IOptionWriterPublic client)
     {
-      client.Pg(ODataProvider.SharePointConnectionBuilder.AppendSubsite(args.DL("siteurl"), args.DL("_subsite")));
-      client.Pi((int)ODataProvider.BooleanParser.ParseLong(args.DL("timeout")));
-      client.PR(args.DL("user"));
-      client.Pt(args.DL("password"));
-      string ssoDomain = args.DL("ssodomain");
+      client.Pg(ODataProvider.SharePointConnectionBuilder.AppendSubsite(args.GetVariable("siteurl"), args.GetVariable("_subsite")));
+      client.Pi((int)ODataProvider.BooleanParser.ParseLong(args.GetVariable("timeout")));
+      client.PR(args.GetVariable("user"));
+      client.Pt(args.GetVariable("password"));
+      string ssoDomain = args.GetVariable("ssodomain");
       int verbosity;
       string recordFile, authScheme, kerberosSpn, edition;
       bool useSso;
@@ -555,7 +555,7 @@ namespace ODataProvider
       {
         client.Pe("SSODomain=" + ssoDomain);
       }
-      verbosity = ODataProvider.StringHelper.ToInt(args.DL("verbosity"), 0);
+      verbosity = ODataProvider.StringHelper.ToInt(args.GetVariable("verbosity"), 0);
       try
       {
         client.Pe("LogLevel=" + ODataProvider.SharePointConnectionBuilder.MapLogLevel(verbosity));
@@ -563,7 +563,7 @@ namespace ODataProvider
       catch (Exception)
       {
       }
-      recordFile = args.DL("recordtofile");
+      recordFile = args.GetVariable("recordtofile");
       skip = ODataProvider.StringHelper.GD(recordFile);
       if (!skip)
       {
@@ -571,7 +571,7 @@ namespace ODataProvider
       }
       client.Pe("UserAgent=EvdeFen Data Provider Engine - www.evdefen.com - Accepts: gzip");
       client.Pe("SSLIncludeCertChain=True");
-      authScheme = !ODataProvider.StringHelper.GD(args.DL("authscheme")) ? args.DL("authscheme").ToLower() : "none";
+      authScheme = !ODataProvider.StringHelper.GD(args.GetVariable("authscheme")) ? args.GetVariable("authscheme").ToLower() : "none";
       skip = !authScheme.Equals("basic");
       if (!skip)
       {
@@ -628,27 +628,27 @@ namespace ODataProvider
           }
         }
       }
-      skip = ODataProvider.StringHelper.GD(args.DL("accesstoken"));
+      skip = ODataProvider.StringHelper.GD(args.GetVariable("accesstoken"));
       if (!skip)
       {
-        client.Pe("Authorization=" + args.DL("accesstoken"));
+        client.Pe("Authorization=" + args.GetVariable("accesstoken"));
       }
-      skip = ODataProvider.StringHelper.GD(args.DL("kerberostoken"));
+      skip = ODataProvider.StringHelper.GD(args.GetVariable("kerberostoken"));
       if (!skip)
       {
-        client.Pe("KerberosToken=" + args.DL("kerberostoken"));
+        client.Pe("KerberosToken=" + args.GetVariable("kerberostoken"));
       }
-      kerberosSpn = args.DL("kerberosspn");
+      kerberosSpn = args.GetVariable("kerberosspn");
       skip = ODataProvider.StringHelper.GD(kerberosSpn);
       if (!skip)
       {
         client.Pe("KerberosSPN=\"" + kerberosSpn + "\"");
       }
-      edition = args.DL("edition");
+      edition = args.GetVariable("edition");
       skip = ODataProvider.StringHelper.GD(edition) || (!edition.Equals("sharepointonline") && !edition.Equals("online"));
       if (!skip)
       {
-        useSso = ODataProvider.StringHelper.ToBool(args.DL("usesso"), false);
+        useSso = ODataProvider.StringHelper.ToBool(args.GetVariable("usesso"), false);
         skip = !useSso;
         if (!skip)
         {
@@ -657,27 +657,27 @@ namespace ODataProvider
         }
         client.P(7);
       }
-      cookies = args.DL("cookies");
+      cookies = args.GetVariable("cookies");
       skip = ODataProvider.StringHelper.GD(cookies);
       if (!skip)
       {
         skip = !cookies.Equals("*");
         if (!skip)
         {
-          cookies = ODataProvider.SharePointConnectionBuilder.GetSecurityCookies(args.DL("siteurl"));
+          cookies = ODataProvider.SharePointConnectionBuilder.GetSecurityCookies(args.GetVariable("siteurl"));
         }
         client.Pe("SPOnlineSecurityCookies=" + cookies);
       }
-      firewallServer = args.DL("firewall_server");
+      firewallServer = args.GetVariable("firewall_server");
       skip = ODataProvider.StringHelper.GD(firewallServer);
       if (!skip)
       {
         client.Y();
-        client.F(args.DL("firewall_server"));
-        client.O((int)ODataProvider.BooleanParser.ParseLong(args.DL("firewall_port")));
-        client.s(args.DL("firewall_user"));
-        client.W(args.DL("firewall_password"));
-        firewallType = args.DL("firewall_type").ToUpper();
+        client.F(args.GetVariable("firewall_server"));
+        client.O((int)ODataProvider.BooleanParser.ParseLong(args.GetVariable("firewall_port")));
+        client.s(args.GetVariable("firewall_user"));
+        client.W(args.GetVariable("firewall_password"));
+        firewallType = args.GetVariable("firewall_type").ToUpper();
         skip = !firewallType.Equals("TUNNEL");
         if (!skip)
         {
@@ -700,26 +700,26 @@ namespace ODataProvider
           }
         }
       }
-      proxyServer = args.DL("proxy_server");
+      proxyServer = args.GetVariable("proxy_server");
       skip = ODataProvider.StringHelper.GD(proxyServer);
       if (!skip)
       {
         client.h();
-        client.PA(args.DL("proxy_server"));
-        client.PW((int)ODataProvider.BooleanParser.ParseLong(args.DL("proxy_port")));
-        client.Ps(args.DL("proxy_user"));
-        client.PF(args.DL("proxy_password"));
+        client.PA(args.GetVariable("proxy_server"));
+        client.PW((int)ODataProvider.BooleanParser.ParseLong(args.GetVariable("proxy_port")));
+        client.Ps(args.GetVariable("proxy_user"));
+        client.PF(args.GetVariable("proxy_password"));
         client.PO(ODataProvider.SharePointConnectionBuilder.GetProxySslType(args));
-        skip = ODataProvider.StringHelper.GD(args.DL("proxy_exceptions"));
+        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_exceptions"));
         if (!skip)
         {
-          client.Pe("ProxyExceptionsList=" + args.DL("proxy_exceptions"));
+          client.Pe("ProxyExceptionsList=" + args.GetVariable("proxy_exceptions"));
         }
         proxyAuthScheme = "";
-        skip = ODataProvider.StringHelper.GD(args.DL("proxy_authscheme"));
+        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_authscheme"));
         if (!skip)
         {
-          proxyAuthScheme = args.DL("proxy_authscheme").ToLower();
+          proxyAuthScheme = args.GetVariable("proxy_authscheme").ToLower();
         }
         skip = !proxyAuthScheme.Equals("basic");
         if (!skip)
@@ -769,24 +769,24 @@ namespace ODataProvider
       }
       else
       {
-        skip = ODataProvider.StringHelper.GD(args.DL("proxy_auto"));
+        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_auto"));
         if (!skip)
         {
-          proxyAuto = ODataProvider.StringHelper.ToBool(args.DL("proxy_auto"), false);
+          proxyAuto = ODataProvider.StringHelper.ToBool(args.GetVariable("proxy_auto"), false);
           client.Pm(proxyAuto);
         }
       }
-      skip = ODataProvider.StringHelper.GD(args.DL("SSLClientCert"));
+      skip = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCert"));
       if (!skip)
       {
-        certType = ODataProvider.StringHelper.WY(args.DL("SSLClientCertType"));
-        certStore = args.DL("SSLClientCert");
-        certPassword = ODataProvider.StringHelper.GD(args.DL("SSLClientCertPassword")) ? "" : args.DL("SSLClientCertPassword");
-        certSubject = ODataProvider.StringHelper.GD(args.DL("SSLClientCertSubject")) ? "*" : args.DL("SSLClientCertSubject");
+        certType = ODataProvider.StringHelper.WY(args.GetVariable("SSLClientCertType"));
+        certStore = args.GetVariable("SSLClientCert");
+        certPassword = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCertPassword")) ? "" : args.GetVariable("SSLClientCertPassword");
+        certSubject = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCertSubject")) ? "*" : args.GetVariable("SSLClientCertSubject");
         skip = !(certType == -1);
         if (!skip)
         {
-          throw new ODataProvider.ClientException("The SSLClientCertType value '" + args.DL("SSLClientCertType") + "' is invalid.");
+          throw new ODataProvider.ClientException("The SSLClientCertType value '" + args.GetVariable("SSLClientCertType") + "' is invalid.");
         }
         client.c(certType, certStore, certPassword, certSubject);
       }
@@ -803,11 +803,11 @@ namespace ODataProvider
     }
     public static void WriteOptionsGc(CommandArguments args, IOptionWriterGc client)
     {
-      client.Gy(ODataProvider.SharePointConnectionBuilder.AppendSubsite(args.DL("siteurl"), args.DL("_subsite")));
-      client.GQ((int)ODataProvider.BooleanParser.ParseLong(args.DL("timeout")));
-      client.Gt(args.DL("user"));
-      client.GG(args.DL("password"));
-      string ssoDomain = args.DL("ssodomain");
+      client.Gy(ODataProvider.SharePointConnectionBuilder.AppendSubsite(args.GetVariable("siteurl"), args.GetVariable("_subsite")));
+      client.GQ((int)ODataProvider.BooleanParser.ParseLong(args.GetVariable("timeout")));
+      client.Gt(args.GetVariable("user"));
+      client.GG(args.GetVariable("password"));
+      string ssoDomain = args.GetVariable("ssodomain");
       int verbosity;
       string recordFile, authScheme, kerberosSpn, edition;
       bool useSso;
@@ -821,7 +821,7 @@ namespace ODataProvider
       {
         client.Gc("SSODomain=" + ssoDomain);
       }
-      verbosity = ODataProvider.StringHelper.ToInt(args.DL("verbosity"), 0);
+      verbosity = ODataProvider.StringHelper.ToInt(args.GetVariable("verbosity"), 0);
       try
       {
         client.Gc("LogLevel=" + ODataProvider.SharePointConnectionBuilder.MapLogLevel(verbosity));
@@ -829,14 +829,14 @@ namespace ODataProvider
       catch (Exception)
       {
       }
-      recordFile = args.DL("recordtofile");
+      recordFile = args.GetVariable("recordtofile");
       skip = ODataProvider.StringHelper.GD(recordFile);
       if (!skip)
       {
         client.Gc("RecordToFile=\"" + recordFile + "\"");
       }
       client.Gc("UserAgent=EvdeFen Data Provider Engine - www.evdefen.com - Accepts: gzip");
-      authScheme = !ODataProvider.StringHelper.GD(args.DL("authscheme")) ? args.DL("authscheme").ToLower() : "none";
+      authScheme = !ODataProvider.StringHelper.GD(args.GetVariable("authscheme")) ? args.GetVariable("authscheme").ToLower() : "none";
       skip = !authScheme.Equals("basic");
       if (!skip)
       {
@@ -893,27 +893,27 @@ namespace ODataProvider
           }
         }
       }
-      skip = ODataProvider.StringHelper.GD(args.DL("accesstoken"));
+      skip = ODataProvider.StringHelper.GD(args.GetVariable("accesstoken"));
       if (!skip)
       {
-        client.Gc("Authorization=" + args.DL("accesstoken"));
+        client.Gc("Authorization=" + args.GetVariable("accesstoken"));
       }
-      skip = ODataProvider.StringHelper.GD(args.DL("kerberostoken"));
+      skip = ODataProvider.StringHelper.GD(args.GetVariable("kerberostoken"));
       if (!skip)
       {
-        client.Gc("KerberosToken=" + args.DL("kerberostoken"));
+        client.Gc("KerberosToken=" + args.GetVariable("kerberostoken"));
       }
-      kerberosSpn = args.DL("kerberosspn");
+      kerberosSpn = args.GetVariable("kerberosspn");
       skip = ODataProvider.StringHelper.GD(kerberosSpn);
       if (!skip)
       {
         client.Gc("KerberosSPN=\"" + kerberosSpn + "\"");
       }
-      edition = args.DL("edition");
+      edition = args.GetVariable("edition");
       skip = ODataProvider.StringHelper.GD(edition) || (!edition.Equals("sharepointonline") && !edition.Equals("online"));
       if (!skip)
       {
-        useSso = ODataProvider.StringHelper.ToBool(args.DL("usesso"), false);
+        useSso = ODataProvider.StringHelper.ToBool(args.GetVariable("usesso"), false);
         skip = !useSso;
         if (!skip)
         {
@@ -922,27 +922,27 @@ namespace ODataProvider
         }
         client.G(7);
       }
-      cookies = args.DL("cookies");
+      cookies = args.GetVariable("cookies");
       skip = ODataProvider.StringHelper.GD(cookies);
       if (!skip)
       {
         skip = !cookies.Equals("*");
         if (!skip)
         {
-          cookies = ODataProvider.SharePointConnectionBuilder.GetSecurityCookies(args.DL("siteurl"));
+          cookies = ODataProvider.SharePointConnectionBuilder.GetSecurityCookies(args.GetVariable("siteurl"));
         }
         client.Gc("SPOnlineSecurityCookies=" + cookies);
       }
-      firewallServer = args.DL("firewall_server");
+      firewallServer = args.GetVariable("firewall_server");
       skip = ODataProvider.StringHelper.GD(firewallServer);
       if (!skip)
       {
         client.q();
-        client.j(args.DL("firewall_server"));
-        client.Z((int)ODataProvider.BooleanParser.ParseLong(args.DL("firewall_port")));
-        client.GH(args.DL("firewall_user"));
-        client.N(args.DL("firewall_password"));
-        firewallType = args.DL("firewall_type").ToUpper();
+        client.j(args.GetVariable("firewall_server"));
+        client.Z((int)ODataProvider.BooleanParser.ParseLong(args.GetVariable("firewall_port")));
+        client.GH(args.GetVariable("firewall_user"));
+        client.N(args.GetVariable("firewall_password"));
+        firewallType = args.GetVariable("firewall_type").ToUpper();
         skip = !firewallType.Equals("TUNNEL");
         if (!skip)
         {
@@ -965,26 +965,26 @@ namespace ODataProvider
           }
         }
       }
-      proxyServer = args.DL("proxy_server");
+      proxyServer = args.GetVariable("proxy_server");
       skip = ODataProvider.StringHelper.GD(proxyServer);
       if (!skip)
       {
         client.h();
-        client.Ge(args.DL("proxy_server"));
-        client.Gf((int)ODataProvider.BooleanParser.ParseLong(args.DL("proxy_port")));
-        client.Gw(args.DL("proxy_user"));
-        client.GR(args.DL("proxy_password"));
+        client.Ge(args.GetVariable("proxy_server"));
+        client.Gf((int)ODataProvider.BooleanParser.ParseLong(args.GetVariable("proxy_port")));
+        client.Gw(args.GetVariable("proxy_user"));
+        client.GR(args.GetVariable("proxy_password"));
         client.Gl(ODataProvider.SharePointConnectionBuilder.GetProxySslType(args));
-        skip = ODataProvider.StringHelper.GD(args.DL("proxy_exceptions"));
+        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_exceptions"));
         if (!skip)
         {
-          client.Gc("ProxyExceptionsList=" + args.DL("proxy_exceptions"));
+          client.Gc("ProxyExceptionsList=" + args.GetVariable("proxy_exceptions"));
         }
         proxyAuthScheme = "";
-        skip = ODataProvider.StringHelper.GD(args.DL("proxy_authscheme"));
+        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_authscheme"));
         if (!skip)
         {
-          proxyAuthScheme = args.DL("proxy_authscheme").ToLower();
+          proxyAuthScheme = args.GetVariable("proxy_authscheme").ToLower();
         }
         skip = !proxyAuthScheme.Equals("basic");
         if (!skip)
@@ -1034,30 +1034,30 @@ namespace ODataProvider
       }
       else
       {
-        skip = ODataProvider.StringHelper.GD(args.DL("proxy_auto"));
+        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_auto"));
         if (!skip)
         {
-          proxyAuto = ODataProvider.StringHelper.ToBool(args.DL("proxy_auto"), false);
+          proxyAuto = ODataProvider.StringHelper.ToBool(args.GetVariable("proxy_auto"), false);
           client.Ga(proxyAuto);
         }
       }
-      skip = ODataProvider.StringHelper.GD(args.DL("SSLClientCert"));
+      skip = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCert"));
       if (!skip)
       {
-        certType = ODataProvider.StringHelper.WY(args.DL("SSLClientCertType"));
-        certStore = args.DL("SSLClientCert");
-        certPassword = ODataProvider.StringHelper.GD(args.DL("SSLClientCertPassword")) ? "" : args.DL("SSLClientCertPassword");
-        certSubject = ODataProvider.StringHelper.GD(args.DL("SSLClientCertSubject")) ? "*" : args.DL("SSLClientCertSubject");
+        certType = ODataProvider.StringHelper.WY(args.GetVariable("SSLClientCertType"));
+        certStore = args.GetVariable("SSLClientCert");
+        certPassword = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCertPassword")) ? "" : args.GetVariable("SSLClientCertPassword");
+        certSubject = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCertSubject")) ? "*" : args.GetVariable("SSLClientCertSubject");
         skip = !(certType == -1);
         if (!skip)
         {
-          throw new ODataProvider.ClientException("The SSLClientCertType value '" + args.DL("SSLClientCertType") + "' is invalid.");
+          throw new ODataProvider.ClientException("The SSLClientCertType value '" + args.GetVariable("SSLClientCertType") + "' is invalid.");
         }
         client.q(certType, certStore, certPassword, certSubject);
       }
       client.Gc("SynchronizeEvents=false");
       client.Gc("SSLIncludeCertChain=True");
-      useManagedApi = args.DL("UseManagedSecurityAPI");
+      useManagedApi = args.GetVariable("UseManagedSecurityAPI");
       skip = ODataProvider.StringHelper.GD(useManagedApi);
       if (!skip)
       {
@@ -1075,11 +1075,11 @@ namespace ODataProvider
     }
     public static void WriteOptionsBy(CommandArguments args, IOptionWriterBy client)
     {
-      client.BJ(ODataProvider.SharePointConnectionBuilder.AppendSubsite(args.DL("siteurl"), args.DL("_subsite")));
-      client.Bv((int)ODataProvider.BooleanParser.ParseLong(args.DL("timeout")));
-      client.BS(args.DL("user"));
-      client.BE(args.DL("password"));
-      string ssoDomain = args.DL("ssodomain");
+      client.BJ(ODataProvider.SharePointConnectionBuilder.AppendSubsite(args.GetVariable("siteurl"), args.GetVariable("_subsite")));
+      client.Bv((int)ODataProvider.BooleanParser.ParseLong(args.GetVariable("timeout")));
+      client.BS(args.GetVariable("user"));
+      client.BE(args.GetVariable("password"));
+      string ssoDomain = args.GetVariable("ssodomain");
       int verbosity;
       string recordFile, authScheme, kerberosSpn, edition;
       bool useSso;
@@ -1092,7 +1092,7 @@ namespace ODataProvider
       {
         client.By("SSODomain=" + ssoDomain);
       }
-      verbosity = ODataProvider.StringHelper.ToInt(args.DL("verbosity"), 0);
+      verbosity = ODataProvider.StringHelper.ToInt(args.GetVariable("verbosity"), 0);
       try
       {
         client.By("LogLevel=" + ODataProvider.SharePointConnectionBuilder.MapLogLevel(verbosity));
@@ -1100,7 +1100,7 @@ namespace ODataProvider
       catch (Exception)
       {
       }
-      recordFile = args.DL("recordtofile");
+      recordFile = args.GetVariable("recordtofile");
       skip = ODataProvider.StringHelper.GD(recordFile);
       if (!skip)
       {
@@ -1108,7 +1108,7 @@ namespace ODataProvider
       }
       client.By("UserAgent=EvdeFen Data Provider Engine - www.evdefen.com - Accepts: gzip");
       client.By("SSLIncludeCertChain=True");
-      authScheme = !ODataProvider.StringHelper.GD(args.DL("authscheme")) ? args.DL("authscheme").ToLower() : "none";
+      authScheme = !ODataProvider.StringHelper.GD(args.GetVariable("authscheme")) ? args.GetVariable("authscheme").ToLower() : "none";
       skip = !authScheme.Equals("basic");
       if (!skip)
       {
@@ -1165,27 +1165,27 @@ namespace ODataProvider
           }
         }
       }
-      skip = ODataProvider.StringHelper.GD(args.DL("accesstoken"));
+      skip = ODataProvider.StringHelper.GD(args.GetVariable("accesstoken"));
       if (!skip)
       {
-        client.By("Authorization=" + args.DL("accesstoken"));
+        client.By("Authorization=" + args.GetVariable("accesstoken"));
       }
-      skip = ODataProvider.StringHelper.GD(args.DL("kerberostoken"));
+      skip = ODataProvider.StringHelper.GD(args.GetVariable("kerberostoken"));
       if (!skip)
       {
-        client.By("KerberosToken=" + args.DL("kerberostoken"));
+        client.By("KerberosToken=" + args.GetVariable("kerberostoken"));
       }
-      kerberosSpn = args.DL("kerberosspn");
+      kerberosSpn = args.GetVariable("kerberosspn");
       skip = ODataProvider.StringHelper.GD(kerberosSpn);
       if (!skip)
       {
         client.By("KerberosSPN=\"" + kerberosSpn + "\"");
       }
-      edition = args.DL("edition");
+      edition = args.GetVariable("edition");
       skip = ODataProvider.StringHelper.GD(edition) || (!edition.Equals("sharepointonline") && !edition.Equals("online"));
       if (!skip)
       {
-        useSso = ODataProvider.StringHelper.ToBool(args.DL("usesso"), false);
+        useSso = ODataProvider.StringHelper.ToBool(args.GetVariable("usesso"), false);
         skip = !useSso;
         if (!skip)
         {
@@ -1194,27 +1194,27 @@ namespace ODataProvider
         }
         client.RB(7);
       }
-      cookies = args.DL("cookies");
+      cookies = args.GetVariable("cookies");
       skip = ODataProvider.StringHelper.GD(cookies);
       if (!skip)
       {
         skip = !cookies.Equals("*");
         if (!skip)
         {
-          cookies = ODataProvider.SharePointConnectionBuilder.GetSecurityCookies(args.DL("siteurl"));
+          cookies = ODataProvider.SharePointConnectionBuilder.GetSecurityCookies(args.GetVariable("siteurl"));
         }
         client.By("SPOnlineSecurityCookies=" + cookies);
       }
-      firewallServer = args.DL("firewall_server");
+      firewallServer = args.GetVariable("firewall_server");
       skip = ODataProvider.StringHelper.GD(firewallServer);
       if (!skip)
       {
         client.a();
-        client.Rz(args.DL("firewall_server"));
-        client.Bx((int)ODataProvider.BooleanParser.ParseLong(args.DL("firewall_port")));
-        client.BU(args.DL("firewall_user"));
-        client.Bw(args.DL("firewall_password"));
-        firewallType = args.DL("firewall_type").ToUpper();
+        client.Rz(args.GetVariable("firewall_server"));
+        client.Bx((int)ODataProvider.BooleanParser.ParseLong(args.GetVariable("firewall_port")));
+        client.BU(args.GetVariable("firewall_user"));
+        client.Bw(args.GetVariable("firewall_password"));
+        firewallType = args.GetVariable("firewall_type").ToUpper();
         skip = !firewallType.Equals("TUNNEL");
         if (!skip)
         {
@@ -1237,26 +1237,26 @@ namespace ODataProvider
           }
         }
       }
-      proxyServer = args.DL("proxy_server");
+      proxyServer = args.GetVariable("proxy_server");
       skip = ODataProvider.StringHelper.GD(proxyServer);
       if (!skip)
       {
         client.c();
-        client.BH(args.DL("proxy_server"));
-        client.BI((int)ODataProvider.BooleanParser.ParseLong(args.DL("proxy_port")));
-        client.BD(args.DL("proxy_user"));
-        client.BC(args.DL("proxy_password"));
+        client.BH(args.GetVariable("proxy_server"));
+        client.BI((int)ODataProvider.BooleanParser.ParseLong(args.GetVariable("proxy_port")));
+        client.BD(args.GetVariable("proxy_user"));
+        client.BC(args.GetVariable("proxy_password"));
         client.BQ(ODataProvider.SharePointConnectionBuilder.GetProxySslType(args));
-        skip = ODataProvider.StringHelper.GD(args.DL("proxy_exceptions"));
+        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_exceptions"));
         if (!skip)
         {
-          client.By("ProxyExceptionsList=" + args.DL("proxy_exceptions"));
+          client.By("ProxyExceptionsList=" + args.GetVariable("proxy_exceptions"));
         }
         proxyAuthScheme = "";
-        skip = ODataProvider.StringHelper.GD(args.DL("proxy_authscheme"));
+        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_authscheme"));
         if (!skip)
         {
-          proxyAuthScheme = args.DL("proxy_authscheme").ToLower();
+          proxyAuthScheme = args.GetVariable("proxy_authscheme").ToLower();
         }
         skip = !proxyAuthScheme.Equals("basic");
         if (!skip)
@@ -1306,35 +1306,35 @@ namespace ODataProvider
       }
       else
       {
-        skip = ODataProvider.StringHelper.GD(args.DL("proxy_auto"));
+        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_auto"));
         if (!skip)
         {
-          proxyAuto = ODataProvider.StringHelper.ToBool(args.DL("proxy_auto"), false);
+          proxyAuto = ODataProvider.StringHelper.ToBool(args.GetVariable("proxy_auto"), false);
           client.BA(proxyAuto);
         }
       }
-      skip = ODataProvider.StringHelper.GD(args.DL("SSLClientCert"));
+      skip = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCert"));
       if (!skip)
       {
-        certType = ODataProvider.StringHelper.WY(args.DL("SSLClientCertType"));
-        certStore = args.DL("SSLClientCert");
-        certPassword = ODataProvider.StringHelper.GD(args.DL("SSLClientCertPassword")) ? "" : args.DL("SSLClientCertPassword");
-        certSubject = ODataProvider.StringHelper.GD(args.DL("SSLClientCertSubject")) ? "*" : args.DL("SSLClientCertSubject");
+        certType = ODataProvider.StringHelper.WY(args.GetVariable("SSLClientCertType"));
+        certStore = args.GetVariable("SSLClientCert");
+        certPassword = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCertPassword")) ? "" : args.GetVariable("SSLClientCertPassword");
+        certSubject = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCertSubject")) ? "*" : args.GetVariable("SSLClientCertSubject");
         skip = !(certType == -1);
         if (!skip)
         {
-          throw new ODataProvider.ClientException("The SSLClientCertType value '" + args.DL("SSLClientCertType") + "' is invalid.");
+          throw new ODataProvider.ClientException("The SSLClientCertType value '" + args.GetVariable("SSLClientCertType") + "' is invalid.");
         }
         client.r(certType, certStore, certPassword, certSubject);
       }
     }
     public static void WriteOptionsJs(CommandArguments args, IOptionWriterJs client)
     {
-      client.Z(ODataProvider.SharePointConnectionBuilder.AppendSubsite(args.DL("siteurl"), args.DL("_subsite")));
-      client.a((int)ODataProvider.BooleanParser.ParseLong(args.DL("timeout")));
-      client.Jr(args.DL("user"));
-      client.c(args.DL("password"));
-      string ssoDomain = args.DL("ssodomain");
+      client.Z(ODataProvider.SharePointConnectionBuilder.AppendSubsite(args.GetVariable("siteurl"), args.GetVariable("_subsite")));
+      client.a((int)ODataProvider.BooleanParser.ParseLong(args.GetVariable("timeout")));
+      client.Jr(args.GetVariable("user"));
+      client.c(args.GetVariable("password"));
+      string ssoDomain = args.GetVariable("ssodomain");
       int verbosity;
       string recordFile, authScheme, kerberosSpn, edition;
       bool useSso;
@@ -1347,7 +1347,7 @@ namespace ODataProvider
       {
         client.Js("SSODomain=" + ssoDomain);
       }
-      verbosity = ODataProvider.StringHelper.ToInt(args.DL("verbosity"), 0);
+      verbosity = ODataProvider.StringHelper.ToInt(args.GetVariable("verbosity"), 0);
       try
       {
         client.Js("LogLevel=" + ODataProvider.SharePointConnectionBuilder.MapLogLevel(verbosity));
@@ -1355,7 +1355,7 @@ namespace ODataProvider
       catch (Exception)
       {
       }
-      recordFile = args.DL("recordtofile");
+      recordFile = args.GetVariable("recordtofile");
       skip = ODataProvider.StringHelper.GD(recordFile);
       if (!skip)
       {
@@ -1363,7 +1363,7 @@ namespace ODataProvider
       }
       client.Js("UserAgent=EvdeFen Data Provider Engine - www.evdefen.com - Accepts: gzip");
       client.Js("SSLIncludeCertChain=True");
-      authScheme = !ODataProvider.StringHelper.GD(args.DL("authscheme")) ? args.DL("authscheme").ToLower() : "none";
+      authScheme = !ODataProvider.StringHelper.GD(args.GetVariable("authscheme")) ? args.GetVariable("authscheme").ToLower() : "none";
       skip = !authScheme.Equals("basic");
       if (!skip)
       {
@@ -1420,27 +1420,27 @@ namespace ODataProvider
           }
         }
       }
-      skip = ODataProvider.StringHelper.GD(args.DL("accesstoken"));
+      skip = ODataProvider.StringHelper.GD(args.GetVariable("accesstoken"));
       if (!skip)
       {
-        client.Js("Authorization=" + args.DL("accesstoken"));
+        client.Js("Authorization=" + args.GetVariable("accesstoken"));
       }
-      skip = ODataProvider.StringHelper.GD(args.DL("kerberostoken"));
+      skip = ODataProvider.StringHelper.GD(args.GetVariable("kerberostoken"));
       if (!skip)
       {
-        client.Js("KerberosToken=" + args.DL("kerberostoken"));
+        client.Js("KerberosToken=" + args.GetVariable("kerberostoken"));
       }
-      kerberosSpn = args.DL("kerberosspn");
+      kerberosSpn = args.GetVariable("kerberosspn");
       skip = ODataProvider.StringHelper.GD(kerberosSpn);
       if (!skip)
       {
         client.Js("KerberosSPN=\"" + kerberosSpn + "\"");
       }
-      edition = args.DL("edition");
+      edition = args.GetVariable("edition");
       skip = ODataProvider.StringHelper.GD(edition) || (!edition.Equals("sharepointonline") && !edition.Equals("online"));
       if (!skip)
       {
-        useSso = ODataProvider.StringHelper.ToBool(args.DL("usesso"), false);
+        useSso = ODataProvider.StringHelper.ToBool(args.GetVariable("usesso"), false);
         skip = !useSso;
         if (!skip)
         {
@@ -1449,27 +1449,27 @@ namespace ODataProvider
         }
         client.r(7);
       }
-      cookies = args.DL("cookies");
+      cookies = args.GetVariable("cookies");
       skip = ODataProvider.StringHelper.GD(cookies);
       if (!skip)
       {
         skip = !cookies.Equals("*");
         if (!skip)
         {
-          cookies = ODataProvider.SharePointConnectionBuilder.GetSecurityCookies(args.DL("siteurl"));
+          cookies = ODataProvider.SharePointConnectionBuilder.GetSecurityCookies(args.GetVariable("siteurl"));
         }
         client.Js("SPOnlineSecurityCookies=" + cookies);
       }
-      firewallServer = args.DL("firewall_server");
+      firewallServer = args.GetVariable("firewall_server");
       skip = ODataProvider.StringHelper.GD(firewallServer);
       if (!skip)
       {
         client.m();
-        client.X(args.DL("firewall_server"));
-        client.i((int)ODataProvider.BooleanParser.ParseLong(args.DL("firewall_port")));
-        client.Y(args.DL("firewall_user"));
-        client.b(args.DL("firewall_password"));
-        firewallType = args.DL("firewall_type").ToUpper();
+        client.X(args.GetVariable("firewall_server"));
+        client.i((int)ODataProvider.BooleanParser.ParseLong(args.GetVariable("firewall_port")));
+        client.Y(args.GetVariable("firewall_user"));
+        client.b(args.GetVariable("firewall_password"));
+        firewallType = args.GetVariable("firewall_type").ToUpper();
         skip = !firewallType.Equals("TUNNEL");
         if (!skip)
         {
@@ -1492,26 +1492,26 @@ namespace ODataProvider
           }
         }
       }
-      proxyServer = args.DL("proxy_server");
+      proxyServer = args.GetVariable("proxy_server");
       skip = ODataProvider.StringHelper.GD(proxyServer);
       if (!skip)
       {
         client.c();
-        client.u(args.DL("proxy_server"));
-        client.m((int)ODataProvider.BooleanParser.ParseLong(args.DL("proxy_port")));
-        client.q(args.DL("proxy_user"));
-        client.T(args.DL("proxy_password"));
+        client.u(args.GetVariable("proxy_server"));
+        client.m((int)ODataProvider.BooleanParser.ParseLong(args.GetVariable("proxy_port")));
+        client.q(args.GetVariable("proxy_user"));
+        client.T(args.GetVariable("proxy_password"));
         client.P(ODataProvider.SharePointConnectionBuilder.GetProxySslType(args));
-        skip = ODataProvider.StringHelper.GD(args.DL("proxy_exceptions"));
+        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_exceptions"));
         if (!skip)
         {
-          client.Js("ProxyExceptionsList=" + args.DL("proxy_exceptions"));
+          client.Js("ProxyExceptionsList=" + args.GetVariable("proxy_exceptions"));
         }
         proxyAuthScheme = "";
-        skip = ODataProvider.StringHelper.GD(args.DL("proxy_authscheme"));
+        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_authscheme"));
         if (!skip)
         {
-          proxyAuthScheme = args.DL("proxy_authscheme").ToLower();
+          proxyAuthScheme = args.GetVariable("proxy_authscheme").ToLower();
         }
         skip = !proxyAuthScheme.Equals("basic");
         if (!skip)
@@ -1561,24 +1561,24 @@ namespace ODataProvider
       }
       else
       {
-        skip = ODataProvider.StringHelper.GD(args.DL("proxy_auto"));
+        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_auto"));
         if (!skip)
         {
-          proxyAuto = ODataProvider.StringHelper.ToBool(args.DL("proxy_auto"), false);
+          proxyAuto = ODataProvider.StringHelper.ToBool(args.GetVariable("proxy_auto"), false);
           client.W(proxyAuto);
         }
       }
-      skip = ODataProvider.StringHelper.GD(args.DL("SSLClientCert"));
+      skip = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCert"));
       if (!skip)
       {
-        certType = ODataProvider.StringHelper.WY(args.DL("SSLClientCertType"));
-        certStore = args.DL("SSLClientCert");
-        certPassword = ODataProvider.StringHelper.GD(args.DL("SSLClientCertPassword")) ? "" : args.DL("SSLClientCertPassword");
-        certSubject = ODataProvider.StringHelper.GD(args.DL("SSLClientCertSubject")) ? "*" : args.DL("SSLClientCertSubject");
+        certType = ODataProvider.StringHelper.WY(args.GetVariable("SSLClientCertType"));
+        certStore = args.GetVariable("SSLClientCert");
+        certPassword = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCertPassword")) ? "" : args.GetVariable("SSLClientCertPassword");
+        certSubject = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCertSubject")) ? "*" : args.GetVariable("SSLClientCertSubject");
         skip = !(certType == -1);
         if (!skip)
         {
-          throw new ODataProvider.ClientException("The SSLClientCertType value '" + args.DL("SSLClientCertType") + "' is invalid.");
+          throw new ODataProvider.ClientException("The SSLClientCertType value '" + args.GetVariable("SSLClientCertType") + "' is invalid.");
         }
         client.m(certType, certStore, certPassword, certSubject);
       }
@@ -1587,12 +1587,12 @@ namespace ODataProvider
     {
       try
       {
-        string logFile = args.DL("logfile");
+        string logFile = args.GetVariable("logfile");
         string connectionId, record;
         bool skip = ODataProvider.StringHelper.GD(logFile);
         if (!skip)
         {
-          connectionId = args.DL("ConnectionId");
+          connectionId = args.GetVariable("ConnectionId");
           skip = !(client.a() == 5);
           string[] logArgs;
           if (!skip)
@@ -1632,12 +1632,12 @@ namespace ODataProvider
     {
       try
       {
-        string logFile = args.DL("logfile");
+        string logFile = args.GetVariable("logfile");
         string connectionId, record;
         bool skip = ODataProvider.StringHelper.GD(logFile);
         if (!skip)
         {
-          connectionId = args.DL("ConnectionId");
+          connectionId = args.GetVariable("ConnectionId");
           skip = !(client.W() == 5);
           string[] logArgs;
           if (!skip)
@@ -1683,12 +1683,12 @@ namespace ODataProvider
     {
       try
       {
-        string logFile = args.DL("logfile");
+        string logFile = args.GetVariable("logfile");
         string connectionId, record;
         bool skip = ODataProvider.StringHelper.GD(logFile);
         if (!skip)
         {
-          connectionId = args.DL("ConnectionId");
+          connectionId = args.GetVariable("ConnectionId");
           skip = !(client.r() == 5);
           string[] logArgs;
           if (!skip)
@@ -1734,12 +1734,12 @@ namespace ODataProvider
     {
       try
       {
-        string logFile = args.DL("logfile");
+        string logFile = args.GetVariable("logfile");
         string connectionId, record;
         bool skip = ODataProvider.StringHelper.GD(logFile);
         if (!skip)
         {
-          connectionId = args.DL("ConnectionId");
+          connectionId = args.GetVariable("ConnectionId");
           skip = !(client.a() == 5);
           string[] logArgs;
           if (!skip)
@@ -1785,12 +1785,12 @@ namespace ODataProvider
     {
       try
       {
-        string logFile = args.DL("logfile");
+        string logFile = args.GetVariable("logfile");
         string connectionId, record;
         bool skip = ODataProvider.StringHelper.GD(logFile);
         if (!skip)
         {
-          connectionId = args.DL("ConnectionId");
+          connectionId = args.GetVariable("ConnectionId");
           skip = !(client.q() == 5);
           string[] logArgs;
           if (!skip)
@@ -1836,14 +1836,14 @@ namespace ODataProvider
     {
       try
       {
-        string logFile = args.DL("logfile");
+        string logFile = args.GetVariable("logfile");
         string connectionId;
         bool skip;
         string[] logArgs;
         skip = ODataProvider.StringHelper.GD(logFile);
         if (!skip)
         {
-          connectionId = args.DL("ConnectionId");
+          connectionId = args.GetVariable("ConnectionId");
           Logger logger = Logger.V(logFile);
           int level = 3;
           string format = "[Connection: {0}]\t{1}";
@@ -1861,12 +1861,12 @@ namespace ODataProvider
     {
       try
       {
-        string logFile = args.DL("logfile");
+        string logFile = args.GetVariable("logfile");
         string connectionId, record;
         bool skip = ODataProvider.StringHelper.GD(logFile);
         if (!skip)
         {
-          connectionId = args.DL("ConnectionId");
+          connectionId = args.GetVariable("ConnectionId");
           skip = !(client.K() == 5);
           string[] logArgs;
           if (!skip)

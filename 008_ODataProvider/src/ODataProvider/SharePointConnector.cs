@@ -17,35 +17,35 @@ namespace ODataProvider{
 			this.Config = config;
 		}
 		public void Configure(){
-			string sITEURL = this.Config.DL("SiteURL");
+			string sITEURL = this.Config.GetVariable("SiteURL");
 			bool isEmpty = StringHelper.GD(sITEURL);
 			if (isEmpty){
 				throw ErrorMessages.CreateError("SharePointBase", "The user, password, or site URL cannot be empty.", new object[0]);
 			}else{
 				this.SetSiteUrl(sITEURL);
 			}
-			string user = this.Config.DL("user");
+			string user = this.Config.GetVariable("user");
 			isEmpty = StringHelper.GD(user);
 			if (isEmpty){
 				throw ErrorMessages.CreateError("SharePointBase", "The user, password, or site URL cannot be empty.", new object[0]);
 			}else{
 				this.SetUserName(user);
 			}
-			string password = this.Config.DL("password");
+			string password = this.Config.GetVariable("password");
 			isEmpty = StringHelper.GD(password);
 			if (isEmpty){
 				throw ErrorMessages.CreateError("SharePointBase", "The user, password, or site URL cannot be empty.", new object[0]);
 			}else{
 				this.SetPassword(password);
 			}
-			string head = this.Config.DL("SSODomain");
+			string head = this.Config.GetVariable("SSODomain");
 			isEmpty = StringHelper.GD(head);
 			if (!isEmpty){
 				this.SetSsoDomain(head);
 			}
-			string edition = this.Config.DL("edition");
+			string edition = this.Config.GetVariable("edition");
 			this.SetOnline(!StringHelper.GD(edition) && (edition.Equals("sharepointonline") || edition.Equals("online")));
-			bool sso = StringHelper.ToBool(this.Config.DL("UseSSO"), false);
+			bool sso = StringHelper.ToBool(this.Config.GetVariable("UseSSO"), false);
 			this.SetUseSso(sso);
 		}
 		public void SetSiteUrl(string location){
@@ -132,7 +132,7 @@ namespace ODataProvider{
 		private HttpRequest CreateRequest(CommandArguments args, string url){
 			HttpRequest result = new HttpRequest(args.GetVariables());
 			result.lQ("SSLIncludeCertChain=True");
-			string a = !StringHelper.GD(args.DL("")) ? args.DL("").ToLower() : "none";
+			string a = !StringHelper.GD(args.GetVariable("")) ? args.GetVariable("").ToLower() : "none";
 			bool flag = a.Equals("negotiate");
 			if (flag){
 				result.lQ("AllowNTLMFallback=True");
@@ -144,34 +144,34 @@ namespace ODataProvider{
 					result.lQ("FormBasedAuth=True");
 				}
 			}
-			flag = !StringHelper.GD(args.DL("accesstoken"));
+			flag = !StringHelper.GD(args.GetVariable("accesstoken"));
 			if (flag){
-				result.lQ("Authorization=" + args.DL("accesstoken"));
+				result.lQ("Authorization=" + args.GetVariable("accesstoken"));
 			}
-			flag = !StringHelper.GD(args.DL("kerberostoken"));
+			flag = !StringHelper.GD(args.GetVariable("kerberostoken"));
 			if (flag){
-				result.lQ("KerberosToken=" + args.DL("kerberostoken"));
+				result.lQ("KerberosToken=" + args.GetVariable("kerberostoken"));
 			}
-			string text = args.DL("kerberosspn");
+			string text = args.GetVariable("kerberosspn");
 			flag = !StringHelper.GD(text);
 			if (flag){
 				result.lQ("KerberosSPN=\"" + text + "\"");
 			}
-			string edition = args.DL("edition");
+			string edition = args.GetVariable("edition");
 			flag = !StringHelper.GD(edition) && (edition.Equals("sharepointonline") || edition.Equals("online"));
 			if (flag){
-				bool sso = StringHelper.ToBool(args.DL("usesso"), false);
+				bool sso = StringHelper.ToBool(args.GetVariable("usesso"), false);
 				flag = sso;
 				if (flag){
 					result.lQ("FollowRedirects=1");
 				}
 			}
-			string cookies = args.DL("cookies");
+			string cookies = args.GetVariable("cookies");
 			flag = !StringHelper.GD(cookies);
 			if (flag){
 				flag = cookies.Equals("*");
 				if (flag){
-					cookies = SharePointConnector.GetSiteCookies(args.DL("siteurl"));
+					cookies = SharePointConnector.GetSiteCookies(args.GetVariable("siteurl"));
 				}
 				CookieSet cookie = CookieSet.a(cookies);
 				result.K(cookie.c(), cookie.m());

@@ -10,7 +10,7 @@ namespace ODataProvider{
 			for (int i = 0; i < n.Length; i++)
 			{
 				string text = n[i];
-				bool flag = StringHelper.GD(request.DL(text));
+				bool flag = StringHelper.GD(request.GetVariable(text));
 				if (flag)
 				{
 					throw ErrorMessages.CreateError("500", "The input, '{0}' must be specified.", new object[]
@@ -20,12 +20,12 @@ namespace ODataProvider{
 				}
 			}
 
-			fileName = request.DL("file");
-			string b = TrimTrailingSlash(request.DL("url"));
+			fileName = request.GetVariable("file");
+			string b = TrimTrailingSlash(request.GetVariable("url"));
 			this.remoteUrl = StringHelper.Format(UrlFormat, new string[]
 			{
 				b,
-				StringHelper.Gm(this.GetSitePath(b) + this.GetRelativePath(request.DL("remotefile"), b))
+				StringHelper.Gm(this.GetSitePath(b) + this.GetRelativePath(request.GetVariable("remotefile"), b))
 			});
 		}
 

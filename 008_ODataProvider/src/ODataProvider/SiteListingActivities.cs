@@ -31,9 +31,9 @@ internal class ListGroupsActivity : ConnectionCommandBase, IDirectoryListener {
 			try {
 				// A username given as input selects the groups of that user. Without one, the call
 				// with no arguments is used instead.
-				bool noUserName = StringHelper.GD(args.DL("username"));
+				bool noUserName = StringHelper.GD(args.GetVariable("username"));
 				if (!noUserName) {
-					this.batch.pi(args.DL("username"));
+					this.batch.pi(args.GetVariable("username"));
 				} else {
 					this.batch.G();
 				}
@@ -151,8 +151,8 @@ internal class ListSiteListsActivity : ConnectionCommandBase, IJsonBulkWriter {
 			context = args;
 			// The mask and list type are stored in fields before the writer starts, because
 			// WriteBulk reads them during the callbacks.
-			this.mask = args.DL("mask");
-			this.listType = args.DL("listtype");
+			this.mask = args.GetVariable("mask");
+			this.listType = args.GetVariable("listtype");
 			this.writer = new IOptionWriterGc((IJsonBulkWriter) this);
 			SharePointConnectionBuilder.WriteOptionsGc(args, this.writer);
 			bool skipPlatformClient = !StringHelper.IsGoogleAppEngine();
@@ -344,8 +344,8 @@ internal class ObjectPermissionsActivity : ConnectionCommandBase, IPermissionCal
 		}
 		public void Execute(CommandArguments args) {
 			this.context = args;
-			string objectName = args.DL("objectName");
-			string objectType = args.DL("objectType");
+			string objectName = args.GetVariable("objectName");
+			string objectType = args.GetVariable("objectType");
 			// objectType must match "web" or "list" according to EqualsIgnoreCase. Any other value, including an
 			// empty one, fails before a writer is created.
 			bool ok = StringHelper.EqualsIgnoreCase("web", objectType) || StringHelper.EqualsIgnoreCase("list", objectType);

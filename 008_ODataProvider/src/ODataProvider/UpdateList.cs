@@ -18,71 +18,71 @@ namespace ODataProvider
 				StringHelper.ApplyCertificateFilter(args, null);
 				request.Gc("UsePlatformHTTPClient=true");
 			}
-			var list = args.DL("list");
+			var list = args.GetVariable("list");
 			try
 			{
-				if (!StringHelper.GD(args.DL("allowmultiresponses")))
+				if (!StringHelper.GD(args.GetVariable("allowmultiresponses")))
 				{
 					// Each property is written and logged separately, so a failure on one leaves
 					// earlier properties already changed.
-					request.m(list, "AllowMultiResponses", args.DL("allowmultiresponses"));
+					request.m(list, "AllowMultiResponses", args.GetVariable("allowmultiresponses"));
 					SharePointConnectionBuilder.LogDiagnosticsGc(args, request);
 				}
-				if (!StringHelper.GD(args.DL("description")))
+				if (!StringHelper.GD(args.GetVariable("description")))
 				{
-					request.m(list, "Description", args.DL("description"));
+					request.m(list, "Description", args.GetVariable("description"));
 					SharePointConnectionBuilder.LogDiagnosticsGc(args, request);
 				}
-				if (!StringHelper.GD(args.DL("direction")))
+				if (!StringHelper.GD(args.GetVariable("direction")))
 				{
-					request.m(list, "Direction", args.DL("direction"));
+					request.m(list, "Direction", args.GetVariable("direction"));
 					SharePointConnectionBuilder.LogDiagnosticsGc(args, request);
 				}
-				if (!StringHelper.GD(args.DL("enableassignedtoemail")))
+				if (!StringHelper.GD(args.GetVariable("enableassignedtoemail")))
 				{
-					request.m(list, "EnableAssignedToEmail", args.DL("enableassignedtoemail"));
+					request.m(list, "EnableAssignedToEmail", args.GetVariable("enableassignedtoemail"));
 					SharePointConnectionBuilder.LogDiagnosticsGc(args, request);
 				}
-				if (!StringHelper.GD(args.DL("enableattachments")))
+				if (!StringHelper.GD(args.GetVariable("enableattachments")))
 				{
-					request.m(list, "EnableAttachments", args.DL("enableattachments"));
+					request.m(list, "EnableAttachments", args.GetVariable("enableattachments"));
 					SharePointConnectionBuilder.LogDiagnosticsGc(args, request);
 				}
-				if (!StringHelper.GD(args.DL("enablemoderation")))
+				if (!StringHelper.GD(args.GetVariable("enablemoderation")))
 				{
-					request.m(list, "EnableModeration", args.DL("enablemoderation"));
+					request.m(list, "EnableModeration", args.GetVariable("enablemoderation"));
 					SharePointConnectionBuilder.LogDiagnosticsGc(args, request);
 				}
-				if (!StringHelper.GD(args.DL("enableversioning")))
+				if (!StringHelper.GD(args.GetVariable("enableversioning")))
 				{
-					request.m(list, "EnableVersioning", args.DL("enableversioning"));
+					request.m(list, "EnableVersioning", args.GetVariable("enableversioning"));
 					SharePointConnectionBuilder.LogDiagnosticsGc(args, request);
 				}
-				if (!StringHelper.GD(args.DL("hidden")))
+				if (!StringHelper.GD(args.GetVariable("hidden")))
 				{
-					request.m(list, "Hidden", args.DL("hidden"));
+					request.m(list, "Hidden", args.GetVariable("hidden"));
 					SharePointConnectionBuilder.LogDiagnosticsGc(args, request);
 				}
-				if (!StringHelper.GD(args.DL("multipledatalist")))
+				if (!StringHelper.GD(args.GetVariable("multipledatalist")))
 				{
-					request.m(list, "MultipleDataList", args.DL("multipledatalist"));
+					request.m(list, "MultipleDataList", args.GetVariable("multipledatalist"));
 					SharePointConnectionBuilder.LogDiagnosticsGc(args, request);
 				}
-				if (!StringHelper.GD(args.DL("ordered")))
+				if (!StringHelper.GD(args.GetVariable("ordered")))
 				{
-					request.m(list, "Ordered", args.DL("ordered"));
+					request.m(list, "Ordered", args.GetVariable("ordered"));
 					SharePointConnectionBuilder.LogDiagnosticsGc(args, request);
 				}
-				if (!StringHelper.GD(args.DL("showuser")))
+				if (!StringHelper.GD(args.GetVariable("showuser")))
 				{
-					request.m(list, "ShowUser", args.DL("showuser"));
+					request.m(list, "ShowUser", args.GetVariable("showuser"));
 					SharePointConnectionBuilder.LogDiagnosticsGc(args, request);
 				}
 				// Title is set last, so the other properties are still addressed by the list's
 				// name before any rename.
-				if (!StringHelper.GD(args.DL("title")))
+				if (!StringHelper.GD(args.GetVariable("title")))
 				{
-					request.m(list, "Title", args.DL("title"));
+					request.m(list, "Title", args.GetVariable("title"));
 				}
 				// This log runs whether or not a title was given, covering the title request when
 				// there is one.

@@ -24,8 +24,8 @@ namespace ODataProvider
 			context = args; requestBuilder = new IOptionWriterGc((IJsonBulkWriter)this);
 			SharePointConnectionBuilder.WriteOptionsGc(args, requestBuilder);
 
-			listName = args.DL("list");
-			columnName = args.DL("ColumnName");
+			listName = args.GetVariable("list");
+			columnName = args.GetVariable("ColumnName");
 			// Listing the lists fires WriteBulk for each one, which sets listFound when a title
 			// matches.
 			requestBuilder.u();
@@ -40,37 +40,37 @@ namespace ODataProvider
 			{
 				throw ErrorMessages.CreateError("500", "The {0} column is not found.", new string[] { columnName });
 			}
-			if (!StringHelper.GD(args.DL("DisplayName")))
+			if (!StringHelper.GD(args.GetVariable("DisplayName")))
 			{
-				requestBuilder.V(0, args.DL("DisplayName"));
+				requestBuilder.V(0, args.GetVariable("DisplayName"));
 			}
-			if (!StringHelper.GD(args.DL("DefaultValue")))
+			if (!StringHelper.GD(args.GetVariable("DefaultValue")))
 			{
-				requestBuilder.Y(0, args.DL("DefaultValue"));
+				requestBuilder.Y(0, args.GetVariable("DefaultValue"));
 			}
-			if (!StringHelper.GD(args.DL("ColumnType")))
+			if (!StringHelper.GD(args.GetVariable("ColumnType")))
 			{
-				requestBuilder.a(0, SharePointConnectionBuilder.MapColumnType(args.DL("ColumnType")));
+				requestBuilder.a(0, SharePointConnectionBuilder.MapColumnType(args.GetVariable("ColumnType")));
 			}
-			if (!StringHelper.GD(args.DL("MaxLength")))
+			if (!StringHelper.GD(args.GetVariable("MaxLength")))
 			{
 				// A MaxLength that cannot be parsed falls back to 2000.
-				int maxLength = StringHelper.ToInt(args.DL("MaxLength"), 2000);
+				int maxLength = StringHelper.ToInt(args.GetVariable("MaxLength"), 2000);
 				requestBuilder.q(0, maxLength);
 			}
-			if (!StringHelper.GD(args.DL("PrimaryKey")))
+			if (!StringHelper.GD(args.GetVariable("PrimaryKey")))
 			{
-				bool primaryKey = StringHelper.ToBool(args.DL("PrimaryKey"), false);
+				bool primaryKey = StringHelper.ToBool(args.GetVariable("PrimaryKey"), false);
 				requestBuilder.u(0, primaryKey);
 			}
-			if (!StringHelper.GD(args.DL("ReadOnly")))
+			if (!StringHelper.GD(args.GetVariable("ReadOnly")))
 			{
-				bool readOnly = StringHelper.ToBool(args.DL("ReadOnly"), false);
+				bool readOnly = StringHelper.ToBool(args.GetVariable("ReadOnly"), false);
 				requestBuilder.W(0, readOnly);
 			}
-			if (!StringHelper.GD(args.DL("Required")))
+			if (!StringHelper.GD(args.GetVariable("Required")))
 			{
-				bool required = StringHelper.ToBool(args.DL("Required"), false);
+				bool required = StringHelper.ToBool(args.GetVariable("Required"), false);
 				requestBuilder.G(0, required);
 			}
 			// Changes are staged at index 0 and committed to the list afterwards; the value 2 is

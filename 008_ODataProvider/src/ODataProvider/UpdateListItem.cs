@@ -24,10 +24,10 @@ namespace ODataProvider
 			{
 				// Setting the list is inside the try so a BatchException here is logged and
 				// rethrown as a ClientException.
-				request.X(args.DL("list"));
-				if (!StringHelper.GD(args.DL("continueonerror")))
+				request.X(args.GetVariable("list"));
+				if (!StringHelper.GD(args.GetVariable("continueonerror")))
 				{
-					request.Pe("ContinueOnError=" + args.DL("continueonerror"));
+					request.Pe("ContinueOnError=" + args.GetVariable("continueonerror"));
 				}
 			}
 			catch (BatchException ex)
@@ -46,9 +46,9 @@ namespace ODataProvider
 
 			try
 			{
-				if (!StringHelper.GD(args.DL("itemcount")))
+				if (!StringHelper.GD(args.GetVariable("itemcount")))
 				{
-					var itemCount = StringHelper.ToInt(args.DL("itemcount"));
+					var itemCount = StringHelper.ToInt(args.GetVariable("itemcount"));
 					for (var item = 0; item < itemCount; item++)
 					{
 						request.V();
@@ -96,7 +96,7 @@ namespace ODataProvider
 					request.c(item, valueCount + 1);
 					request.m(item, 0);
 					request.e(item, "ID");
-					request.i(item, args.DL("itemid"));
+					request.i(item, args.GetVariable("itemid"));
 					for (var field = 0; field < valueCount; field++)
 					{
 						var formatted = SharePointConnectionBuilder.FormatValue(args.GetVariableAt("value", field), args.GetVariableAt("format", field));
@@ -112,7 +112,7 @@ namespace ODataProvider
 				SharePointConnectionBuilder.LogDiagnosticsWithException(args, request, ex);
 				// In batch mode an error with code 909 is logged but not thrown, so the remaining
 				// results are still returned; single-item mode always throws.
-				if (StringHelper.GD(args.DL("itemcount")) || ex.G() != 909)
+				if (StringHelper.GD(args.GetVariable("itemcount")) || ex.G() != 909)
 				{
 					throw new ClientException(ex);
 				}
@@ -120,11 +120,11 @@ namespace ODataProvider
 			SharePointConnectionBuilder.LogDiagnostics(args, request);
 			// Single-item mode reports one affected row; batch mode returns the raw SOAP response
 			// instead.
-			if (StringHelper.GD(args.DL("itemcount")))
+			if (StringHelper.GD(args.GetVariable("itemcount")))
 			{
 				args.SetProperty("result", "true");
 				args.SetProperty("@affectedrows", "1");
-				args.PushResultWithMessage("Successfully updated items on " + args.DL("list"), null);
+				args.PushResultWithMessage("Successfully updated items on " + args.GetVariable("list"), null);
 			}
 			else
 			{

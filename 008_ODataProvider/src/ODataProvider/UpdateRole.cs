@@ -20,24 +20,24 @@ namespace ODataProvider
 			{
 				// The role edit is staged at index 0 before its fields are set and committed.
 				request.h();
-				if (!StringHelper.GD(args.DL("name")))
+				if (!StringHelper.GD(args.GetVariable("name")))
 				{
-					request.c(0, args.DL("name"));
+					request.c(0, args.GetVariable("name"));
 				}
-				if (!StringHelper.GD(args.DL("description")))
+				if (!StringHelper.GD(args.GetVariable("description")))
 				{
-					request.h(0, args.DL("description"));
+					request.h(0, args.GetVariable("description"));
 				}
-				if (!StringHelper.GD(args.DL("permissions")))
+				if (!StringHelper.GD(args.GetVariable("permissions")))
 				{
 					// Permissions must parse as a number; the role's permissions are a long value.
-					request.P(0, StringHelper.ToInt(args.DL("permissions")));
+					request.P(0, StringHelper.ToInt(args.GetVariable("permissions")));
 				}
-				if (!StringHelper.GD(args.DL("newname")))
+				if (!StringHelper.GD(args.GetVariable("newname")))
 				{
 					// The rename is set after the old name so the role is still found by its
 					// current name.
-					request.b(0, args.DL("newname"));
+					request.b(0, args.GetVariable("newname"));
 				}
 				request.d();
 			}

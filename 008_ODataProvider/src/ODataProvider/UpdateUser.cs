@@ -22,21 +22,21 @@ namespace ODataProvider
 			{
 				// The user edit is staged at index 0; every setter below targets that slot.
 				request.m();
-				if (!StringHelper.GD(args.DL("name")))
+				if (!StringHelper.GD(args.GetVariable("name")))
 				{
-					request.Y(0, args.DL("name"));
+					request.Y(0, args.GetVariable("name"));
 				}
-				if (!StringHelper.GD(args.DL("loginname")))
+				if (!StringHelper.GD(args.GetVariable("loginname")))
 				{
-					request.X(0, args.DL("loginname"));
+					request.X(0, args.GetVariable("loginname"));
 				}
-				if (!StringHelper.GD(args.DL("email")))
+				if (!StringHelper.GD(args.GetVariable("email")))
 				{
-					request.j(0, args.DL("email"));
+					request.j(0, args.GetVariable("email"));
 				}
-				if (!StringHelper.GD(args.DL("notes")))
+				if (!StringHelper.GD(args.GetVariable("notes")))
 				{
-					request.m(0, args.DL("notes"));
+					request.m(0, args.GetVariable("notes"));
 				}
 				request.oW();
 			}
@@ -53,7 +53,7 @@ namespace ODataProvider
 			args.SetProperty("email", request.pH(0) ?? "");
 			args.SetProperty("notes", request.pt(0) ?? "");
 			// The group name is echoed from the input, not read from the service.
-			args.SetProperty("groupname", args.DL("groupname") ?? "");
+			args.SetProperty("groupname", args.GetVariable("groupname") ?? "");
 			args.PushResult();
 			SharePointConnectionBuilder.LogDiagnosticsPrefixed(args, request);
 		}

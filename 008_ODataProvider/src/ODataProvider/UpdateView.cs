@@ -19,13 +19,13 @@ namespace ODataProvider
 			}
 			// All inputs are passed through even when empty; isdefault that is missing or
 			// unparsable becomes false.
-			request.Bg(args.DL("list"));
-			request.Bk(args.DL("name"));
-			request.Bf(args.DL("viewid"));
-			request.Bn(args.DL("fields"));
-			request.Bt(StringHelper.ToBool(args.DL("isdefault"), false));
-			request.BM(args.DL("query"));
-			request.Bo(args.DL("type"));
+			request.Bg(args.GetVariable("list"));
+			request.Bk(args.GetVariable("name"));
+			request.Bf(args.GetVariable("viewid"));
+			request.Bn(args.GetVariable("fields"));
+			request.Bt(StringHelper.ToBool(args.GetVariable("isdefault"), false));
+			request.BM(args.GetVariable("query"));
+			request.Bo(args.GetVariable("type"));
 			try
 			{
 				// The outputs are read only after the update succeeds, so on failure nothing but

@@ -18,9 +18,9 @@ namespace ODataProvider
 				StringHelper.ApplyCertificateFilter(args, null);
 				request.JP("UsePlatformHTTPClient=true");
 			}
-			var file = args.DL("file");
-			var fileContent = args.DL("filecontent");
-			var location = SharePointConnectionBuilder.CreateItemLocation(args.DL("siteurl"), args.DL("library"), args.DL("name"));
+			var file = args.GetVariable("file");
+			var fileContent = args.GetVariable("filecontent");
+			var location = SharePointConnectionBuilder.CreateItemLocation(args.GetVariable("siteurl"), args.GetVariable("library"), args.GetVariable("name"));
 			// With no name given, the file service supplies one derived from the file path.
 			if (StringHelper.GD(location.a))
 			{
@@ -54,7 +54,7 @@ namespace ODataProvider
 				args.SetProperty("result", "true");
 				// The ID lookup runs only when ReturnID is exactly "true" as judged by the
 				// helper's comparison.
-				if (!StringHelper.GD(args.DL("ReturnID")) && StringHelper.EqualsIgnoreCase(args.DL("ReturnID"), "true"))
+				if (!StringHelper.GD(args.GetVariable("ReturnID")) && StringHelper.EqualsIgnoreCase(args.GetVariable("ReturnID"), "true"))
 				{
 					var transferred = SharePointConnectionBuilder.RunRequest(context, request.JP("TransferredData"));
 					var keys = transferred.Dw();
@@ -72,7 +72,7 @@ namespace ODataProvider
 					{
 						// The item is looked up in "list", by the given name or else by the name
 						// used for the upload.
-						var itemLocation = SharePointConnectionBuilder.CreateItemLocation(args.DL("siteurl"), args.DL("list"), StringHelper.GD(args.DL("name")) ? location.a : args.DL("name"));
+						var itemLocation = SharePointConnectionBuilder.CreateItemLocation(args.GetVariable("siteurl"), args.GetVariable("list"), StringHelper.GD(args.GetVariable("name")) ? location.a : args.GetVariable("name"));
 						request.s(itemLocation.I);
 						request.sr(itemLocation.a);
 						args.SetProperty("ID", request.sJ("/soap:Envelope/soap:Body/GetListItemsResponse/GetListItemsResult/listitems/rs:data/z:row[1]/@ows_ID"));
@@ -84,7 +84,7 @@ namespace ODataProvider
 					}
 					SharePointConnectionBuilder.LogDiagnosticsBase(args, request);
 				}
-				args.PushResultWithMessage("Successfully uploaded the document to document library " + args.DL("library"), null);
+				args.PushResultWithMessage("Successfully uploaded the document to document library " + args.GetVariable("library"), null);
 			}
 			catch (Exception ex)
 			{

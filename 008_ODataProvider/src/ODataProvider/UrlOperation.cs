@@ -10,7 +10,7 @@ namespace ODataProvider
         {
             this.helper = new ODataService(args);
             this.ApplyCommonSettings(args);
-            this.helper.InvokeOperation(args.DL("url"));
+            this.helper.InvokeOperation(args.GetVariable("url"));
         }
 
         public String Describe()

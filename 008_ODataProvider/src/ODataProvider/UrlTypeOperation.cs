@@ -10,7 +10,7 @@ namespace ODataProvider
         {
             this.helper = new ODataService(args);
             this.ApplyCommonSettings(args);
-            this.helper.ExecuteRequest(args.DL("url"), args.DL("urltype"), args.DL(""));
+            this.helper.ExecuteRequest(args.GetVariable("url"), args.GetVariable("urltype"), args.GetVariable(""));
         }
 
         public String Describe()
