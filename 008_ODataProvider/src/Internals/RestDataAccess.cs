@@ -182,8 +182,8 @@ namespace ODataProvider
 			StringHelper.jL(args.GetVariables(), request, false);
 			ConnectionAuthHelper.ApplyConnectionProperties(args, request, connection);
 			SsoAuthenticator.ConfigureSsoCookie(connection, args, request);
-			if (StringHelper.EqualsIgnoreCase(name, "DownloadDocument")) args.LJ(new LibraryDocumentDownloadOperation(), request);
-			else if (StringHelper.EqualsIgnoreCase(name, "DownloadAttachment")) args.LJ(new SiteFileDownloadOperation(), request);
+			if (StringHelper.EqualsIgnoreCase(name, "DownloadDocument")) args.CallWithInput(new LibraryDocumentDownloadOperation(), request);
+			else if (StringHelper.EqualsIgnoreCase(name, "DownloadAttachment")) args.CallWithInput(new SiteFileDownloadOperation(), request);
 		}
 
 		/// <summary>

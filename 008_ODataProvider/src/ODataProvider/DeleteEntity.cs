@@ -165,7 +165,7 @@ namespace ODataProvider {
                 this.RequestData.AI("continueonerror", this.Connection.GetConnectionProperty("ContinueOnError"));
                 this.AddODataVersionHeader(this.RequestData);
                 this.RequestData.AI("parentType", "Singleton");
-                BuilderState[] results = args.Ln(new ResetOperation(), this.RequestData);
+                BuilderState[] results = args.CallForItems(new ResetOperation(), this.RequestData);
                 EvdeFen.Sql.ColumnInfo[] resultColumns = null;
                 string[] resultFields = null;
                 flag = this.UseIdUrl;

@@ -31,7 +31,7 @@ internal class EntityNavigationOperation : ODataRequestBuilder, ConnectionComman
     RequestData.AI("odataversion", (version + "").Replace(',', '.'));
     RequestData.AI("sourceid", tableUrl + "(" + ODataFormatter.FormatLiteralOptions(keyType, args.GetVariable("fromid"), version, "", convertToGmt, this.GetDateFormat(), GetDateTimeFormat(), this.GetDateTimeOffsetFormat(), "", true) + ")/");
     RequestData.AI("destinationentityset", args.GetVariable("navigationproperty"));
-    args.UE(new EntityLinkOperation(), RequestData, this);
+    args.CallWithCallback(new EntityLinkOperation(), RequestData, this);
   }
 
   public string GetDescription() {

@@ -13,7 +13,7 @@ namespace ODataProvider
 		}
         public void WriteFunctions(ODataProvider.CommandArguments args)
         {
-            bool useDynamicProcedures = ( bool ) this.Connection.xy("UseDynamicStoredProcedures",false);
+            bool useDynamicProcedures = ( bool ) this.Connection.GetBoolProperty("UseDynamicStoredProcedures",false);
             if ( ! useDynamicProcedures )
             {
                 return ;
@@ -21,7 +21,7 @@ namespace ODataProvider
 
             this.RequestData.AI("getfunctions","true");
             SessionOperation operation = new SessionOperation();
-            args.LJ(operation,this.RequestData);
+            args.CallWithInput(operation,this.RequestData);
             QueryNode node = operation.GetSession();
             FunctionProcedureWriter.WriteProcedures(node,args);
 

@@ -19,15 +19,15 @@ namespace ODataProvider {
         ServiceUrl = RequestData.Dk("url");
       }
 
-      this.navigationAsViews = Connection.xy("NavigationPropertiesAsViews", this.navigationAsViews);
+      this.navigationAsViews = Connection.GetBoolProperty("NavigationPropertiesAsViews", this.navigationAsViews);
       if (!this.navigationAsViews) {
-        this.navigationAsViews = Connection.xy("NavigationProperitesAsViews", false);
+        this.navigationAsViews = Connection.GetBoolProperty("NavigationProperitesAsViews", false);
       }
 
       SessionOperation session = new SessionOperation();
       if (this.navigationAsViews) {
-        useSimpleNames = Connection.xy("UseSimpleNames", false);
-        args.LJ(session, RequestData);
+        useSimpleNames = Connection.GetBoolProperty("UseSimpleNames", false);
+        args.CallWithInput(session, RequestData);
       }
 
       // The session is read even when no request ran, but it is only walked when navigation views

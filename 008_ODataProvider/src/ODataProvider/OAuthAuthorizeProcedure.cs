@@ -243,7 +243,7 @@ namespace ODataProvider{
 				}
 
 				state.AI("url", logonUrl);
-				BuilderState[] results = args.Ln(new HttpGetCommand(), state);
+				BuilderState[] results = args.CallForItems(new HttpGetCommand(), state);
 				String authType = null;
 				String content = null;
 				if (results != null && results.Length > 0) {
@@ -261,7 +261,7 @@ namespace ODataProvider{
 					String postData = StringHelper.Format(template, values);
 
 					state.AI("postdata", postData);
-					results = args.Ln(new HttpPostCommand(), state);
+					results = args.CallForItems(new HttpPostCommand(), state);
 					if (results != null && results.Length > 0) {
 						content = results[0].Dk("content");
 						if (!StringHelper.GD(content) && content.IndexOf("<attr name=\"LogonToken\"") > -1) {
@@ -302,10 +302,10 @@ namespace ODataProvider{
 				string cookieState = GetCookieState(connection);
 				if (cookieState.Equals("old")) {
 					if (connection.GetConnectionProperty("_persist_cookie") != null) {
-						args.Ln(new LogoutOperation(), state);
+						args.CallForItems(new LogoutOperation(), state);
 					}
 					state.AI("companydb", companyDb);
-					BuilderState[] results = args.Ln(new SessionLoginHandler(), state);
+					BuilderState[] results = args.CallForItems(new SessionLoginHandler(), state);
 					if (results.Length > 0 && results[0].Dk("cookies") != null)
 						cookie = results[0].Dk("cookies");
 
@@ -486,7 +486,7 @@ namespace ODataProvider{
 			else if (!isCollection) {
 				RequestData.AI("method", "PUT");
 			}
-			args.UE(new CopyEntityOperation(), RequestData, this);
+			args.CallWithCallback(new CopyEntityOperation(), RequestData, this);
 		}
 
 		public string BuildDescriptor() {

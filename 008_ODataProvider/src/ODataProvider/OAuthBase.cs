@@ -110,7 +110,7 @@ internal class OAuthTokenOperation : OAuthBase, ConnectionCommandBase {
   }
 
   protected internal override void RunOperation() {
-    Context.LJ(new GetAccessTokenOperation(), RequestData);
+    Context.CallWithInput(new GetAccessTokenOperation(), RequestData);
   }
 
   public string GetDescription() {
@@ -126,7 +126,7 @@ internal class OAuthRequestOperation : OAuthBase, ConnectionCommandBase {
   }
 
   protected internal override void RunOperation() {
-    Context.LJ(new GetAuthorizationUrlOperation(), RequestData);
+    Context.CallWithInput(new GetAuthorizationUrlOperation(), RequestData);
   }
 
   public string GetDescription() {

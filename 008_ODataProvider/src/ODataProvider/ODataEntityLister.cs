@@ -19,9 +19,9 @@ namespace ODataProvider {
     /// the request with this object receiving each row.
     /// </summary>
     public void ConfigureConnection(CommandArguments args) {
-      allowResourceUrl = Connection.xy("AllowResourceUrl", allowResourceUrl);
+      allowResourceUrl = Connection.GetBoolProperty("AllowResourceUrl", allowResourceUrl);
       RequestData.AI("allowresourceurl", allowResourceUrl.ToString());
-      useSimpleNames = Connection.xy("UseSimpleNames", false);
+      useSimpleNames = Connection.GetBoolProperty("UseSimpleNames", false);
 
       entityBaseUrl = RequestData.Dk("url");
       if (!StringHelper.GD(entityBaseUrl) && !entityBaseUrl.EndsWith("/")) {
@@ -37,7 +37,7 @@ namespace ODataProvider {
         RequestData.AH("header:value", "Fetch");
       }
 
-      args.UE(new ClearOperation(), RequestData, this);
+      args.CallWithCallback(new ClearOperation(), RequestData, this);
     }
 
     public string Describe() {

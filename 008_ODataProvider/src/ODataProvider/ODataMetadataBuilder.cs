@@ -18,21 +18,21 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 		QueryNode model;
 		// IncludeLinkedColumns is read from the connection only while it is still true, so the
 		// property can turn it off but never on.
-		if(EntitySetName.Equals(""))EntitySetName=TableName;ResultRows.Clear();allowResourceUrl=Connection.xy("AllowResourceUrl",false);if(IncludeLinkedColumns)IncludeLinkedColumns=Connection.xy("IncludeLinkedColumns",IncludeLinkedColumns);
+		if(EntitySetName.Equals(""))EntitySetName=TableName;ResultRows.Clear();allowResourceUrl=Connection.GetBoolProperty("AllowResourceUrl",false);if(IncludeLinkedColumns)IncludeLinkedColumns=Connection.GetBoolProperty("IncludeLinkedColumns",IncludeLinkedColumns);
 		RequestData.AI("allowresourceurl",allowResourceUrl?"true":"false");table=null;
 		// The second property name is consulted only when the first left views disabled.
-		NavigationAsViews=Connection.xy("NavigationPropertiesAsViews",NavigationAsViews);SupportsExpand=Connection.xy("SupportsExpand",SupportsExpand);if(!NavigationAsViews)NavigationAsViews=Connection.xy("NavigationProperitesAsViews",false);
+		NavigationAsViews=Connection.GetBoolProperty("NavigationPropertiesAsViews",NavigationAsViews);SupportsExpand=Connection.GetBoolProperty("SupportsExpand",SupportsExpand);if(!NavigationAsViews)NavigationAsViews=Connection.GetBoolProperty("NavigationProperitesAsViews",false);
 		// The table is looked up only when a name is given and either views or resource URLs are
 		// enabled.
 		if(!(StringHelper.GD(TableName)||(!NavigationAsViews&&!allowResourceUrl)))table=ColumnProvider.Y(args,args.GetVariable("tablename"),true);operation=new SessionOperation();isNavigationTable=false;
 		if(table!=null&&(StringHelper.EqualsIgnoreCase(table.GetExtraInfo("other:TableKind"),"navigation_set")||StringHelper.EqualsIgnoreCase(table.GetExtraInfo("other:TableKind"),"navigation_single"))) {
 			// The parent name is the segment before the last one in the href. For example,
 			// "x/Orders/Items" first becomes "x/Orders" and then "Orders".
-			isNavigationTable=true;tableHref=table.GetExtraInfo("other:TableHref");parentName=TextHelper.Substring(tableHref,0,tableHref.LastIndexOf('/'));parentName=TextHelper.Substring(parentName,parentName.LastIndexOf('/')+1);args.LJ(operation,RequestData);
+			isNavigationTable=true;tableHref=table.GetExtraInfo("other:TableHref");parentName=TextHelper.Substring(tableHref,0,tableHref.LastIndexOf('/'));parentName=TextHelper.Substring(parentName,parentName.LastIndexOf('/')+1);args.CallWithInput(operation,RequestData);
 		} else {
 			if(TableName!=null&&!TableName.Equals(EntitySetName))RequestData.AI("entityset",EntitySetName);
 			if(allowResourceUrl) {RequestData.AI("_odataserviceurl",Connection.GetConnectionProperty("_odataserviceurl"));isResourceUrl=table!=null&&StringHelper.ToBool(table.GetExtraInfo("other:IsResourceURL"),false);if(isResourceUrl)RequestData.AI("_odatatablefeeddata",Connection.GetConnectionProperty("_odatatablefeeddata"));else RequestData.Dy("_odatatablefeeddata");}
-			args.LJ(operation,RequestData);
+			args.CallWithInput(operation,RequestData);
 		}
 		columnSize=Connection.GetConnectionProperty("ColumnSize");defaultColumnSize=Connection.GetConnectionProperty("DefaultColumnSize");if(!StringHelper.GD(TableName))LoadTableRenames();
 		// Errors while gathering real-name renames are ignored, and the schema is still built
@@ -151,7 +151,7 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 		AddPseudoColumns(StripNamespace(entityName),cache.Namespace,entitySet);
 	}
 	protected internal virtual void BuildEntityColumns(QueryNode model, CommandArguments args) {
-		bool useSimpleNames=Connection.xy("UseSimpleNames",false);
+		bool useSimpleNames=Connection.GetBoolProperty("UseSimpleNames",false);
 		foreach(MetadataCache cache in model.Items) {
 			foreach(ColumnInfo3 entitySet in 			cache.AssociationSets) {
 				foreach(SortableEntry relation in entitySet.Parent.Relations) {
@@ -549,7 +549,7 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 	}
 	private string GetDescription(string description) {
 		// Descriptions default to null unless NullDescriptions is turned off.
-		return Connection.xy("NullDescriptions",true)?null:description;
+		return Connection.GetBoolProperty("NullDescriptions",true)?null:description;
 	}
 	public string GetDefaultValue() {
 		return "";

@@ -55,18 +55,18 @@ namespace ODataProvider {
         ServiceUrl = RequestData.Dk( "url" );
       }
 
-      SupportsFormulas = Connection.xy( "SupportsFormulas", SupportsFormulas );
+      SupportsFormulas = Connection.GetBoolProperty( "SupportsFormulas", SupportsFormulas );
 
-      Options.SetUseFullNames( Connection.xy( "UseGMT", false ) );
-      Options.SetEncodeNames( Connection.xy( "convertdatetimetogmt", false ) ? Connection.xy( "convertdatetimetogmt", false ) : Connection.xy( "ConvertToGMT", false ) );
+      Options.SetUseFullNames( Connection.GetBoolProperty( "UseGMT", false ) );
+      Options.SetEncodeNames( Connection.GetBoolProperty( "convertdatetimetogmt", false ) ? Connection.GetBoolProperty( "convertdatetimetogmt", false ) : Connection.GetBoolProperty( "ConvertToGMT", false ) );
       Options.SetDateFormat( GetDateFormat() );
       Options.SetDateTimeFormat( GetDateTimeFormat() );
       Options.SetDateTimeOffsetFormat( GetDateTimeOffsetFormat() );
       Options.SetNavigationRoot( ConvertToTimezone );
       Options.SetInlineFormulas( SupportsFormulas );
       Options.SetAllowPartialEvaluation( SortBinds );
-      Options.SetTranslationEnabled( Connection.xy( "SupportsGetOnPKFilter", true ) );
-      if ( !UseClientSidePaging ) { UseClientSidePaging = Connection.xy( "UseClientSidePaging", false ); }
+      Options.SetTranslationEnabled( Connection.GetBoolProperty( "SupportsGetOnPKFilter", true ) );
+      if ( !UseClientSidePaging ) { UseClientSidePaging = Connection.GetBoolProperty( "UseClientSidePaging", false ); }
 
       bool isNavigation = false;
       parser = ( EvdeFen.Sql.SqlParser )args.GetContextProperty( "query" );
@@ -448,7 +448,7 @@ namespace ODataProvider {
 
       // Runs the request; each result page comes back through ChangeCurrentResult, and the last
       // one is processed right after.
-      args.UE( ( ConnectionCommandBase )new UrlTypeOperation(), RequestData, ( ScriptSource )this );
+      args.CallWithCallback( ( ConnectionCommandBase )new UrlTypeOperation(), RequestData, ( ScriptSource )this );
       ProcessResult( currentResult, true );
 
       // A keep-paging link from the first page overrides normal next-link handling and is turned
@@ -512,7 +512,7 @@ namespace ODataProvider {
           break;
         }
 
-        Context.UE( ( ConnectionCommandBase )new UrlTypeOperation(), RequestData, ( ScriptSource )this );
+        Context.CallWithCallback( ( ConnectionCommandBase )new UrlTypeOperation(), RequestData, ( ScriptSource )this );
         // When the request gave no new next link, the rest of the chain becomes the next link.
         if ( StringHelper.GD( nextLink ) ) { nextLink = pendingLink; }
       }

@@ -1827,7 +1827,7 @@ namespace ODataProvider {
 			{
 				return ;
 			}
-			this.Context.Lf("EnsuringCSRF", "true");
+			this.Context.SetContextValue("EnsuringCSRF", "true");
 			flag = !StringHelper.GD(this.Connection.GetConnectionProperty("_sapcsrftoken")) && !StringHelper.GD(this.Connection.GetConnectionProperty("_sapcookie"));
 			if ( !flag )
 			{
@@ -1840,7 +1840,7 @@ namespace ODataProvider {
 						break;
 					}
 				}
-				this.Context.Ln((ConnectionCommandBase) new CsrfTokenOperation(), this.RequestData);
+				this.Context.CallForItems((ConnectionCommandBase) new CsrfTokenOperation(), this.RequestData);
 			}
 			flag = StringHelper.GD(this.Connection.GetConnectionProperty("_sapcsrftoken"));
 			if ( !flag )
@@ -1853,14 +1853,14 @@ namespace ODataProvider {
 			{
 				ColumnProvider.m(this.Connection.GetConnectionProperty("_sapcookie"), this.RequestData);
 			}
-			this.Context.Lf("EnsuringCSRF", null);
+			this.Context.SetContextValue("EnsuringCSRF", null);
 		}
 		
 		protected internal void ExecuteUpdateWithRetry(ConnectionCommandBase command, ScriptSource handler)
 		{
 			try
 			{
-				this.Context.UE(command, this.RequestData, handler);
+				this.Context.CallWithCallback(command, this.RequestData, handler);
 			}
 			catch ( CompileException ex )
 			{
@@ -1869,7 +1869,7 @@ namespace ODataProvider {
 				{
 					this.Connection.SetConnectionProperty("_sapcsrftoken", "");
 					this.EnsureCsrfToken();
-					this.Context.UE(command, this.RequestData, handler);
+					this.Context.CallWithCallback(command, this.RequestData, handler);
 				}
 				else
 				{
@@ -1882,7 +1882,7 @@ namespace ODataProvider {
 		{
 			try
 			{
-				return this.Context.Ln(command, this.RequestData);
+				return this.Context.CallForItems(command, this.RequestData);
 			}
 			catch ( CompileException ex )
 			{
@@ -1891,7 +1891,7 @@ namespace ODataProvider {
 				{
 					this.Connection.SetConnectionProperty("_sapcsrftoken", "");
 					this.EnsureCsrfToken();
-					return this.Context.Ln(command, this.RequestData);
+					return this.Context.CallForItems(command, this.RequestData);
 				}
 				else
 				{

@@ -153,7 +153,7 @@ namespace ODataProvider {
       RequestData.AI("continueonerror", Connection.GetConnectionProperty("ContinueOnError"));
       AddODataVersionHeader(RequestData);
       RequestData.AI("parentType", "Singleton");
-      BuilderState[] results = args.Ln(new ResetOperation(), RequestData);
+      BuilderState[] results = args.CallForItems(new ResetOperation(), RequestData);
       EvdeFen.Sql.ColumnInfo[] identColumns = null;
       string[] identcolumnnames = null;
       condition = !UseIdUrl;

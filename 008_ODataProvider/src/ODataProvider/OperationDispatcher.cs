@@ -16,25 +16,25 @@ namespace ODataProvider {
             // Both getting and refreshing an OAuth access token go to the same request operation.
             bool flag = !StringHelper.EqualsIgnoreCase(operationName, "GetOAuthAccessToken");
             if (!flag) {
-                args.LJ((ConnectionCommandBase)new UrlOAuthRequestOperation(), this.RequestData);
+                args.CallWithInput((ConnectionCommandBase)new UrlOAuthRequestOperation(), this.RequestData);
             } else {
                 flag = !StringHelper.EqualsIgnoreCase(operationName, "GetOAuthAuthorizationURL");
                 if (!flag) {
-                    args.LJ((ConnectionCommandBase)new UrlOAuthSessionOperation(), this.RequestData);
+                    args.CallWithInput((ConnectionCommandBase)new UrlOAuthSessionOperation(), this.RequestData);
                 } else {
                     flag = !StringHelper.EqualsIgnoreCase(operationName, "RefreshOAuthAccessToken");
                     if (!flag) {
-                        args.LJ((ConnectionCommandBase)new UrlOAuthRequestOperation(), this.RequestData);
+                        args.CallWithInput((ConnectionCommandBase)new UrlOAuthRequestOperation(), this.RequestData);
                     } else {
                         flag = !StringHelper.EqualsIgnoreCase(operationName, "DownloadDocument");
                         if (!flag) {
-                            args.LJ((ConnectionCommandBase)new LibraryDocumentDownloadOperation(), this.RequestData);
+                            args.CallWithInput((ConnectionCommandBase)new LibraryDocumentDownloadOperation(), this.RequestData);
                         } else {
                             // Documents and attachments use different download operations, and
                             // both receive the request data with the SSO cookie set above.
                             flag = !StringHelper.EqualsIgnoreCase(operationName, "DownloadAttachment");
                             if (!flag) {
-                                args.LJ((ConnectionCommandBase)new SiteFileDownloadOperation(), this.RequestData);
+                                args.CallWithInput((ConnectionCommandBase)new SiteFileDownloadOperation(), this.RequestData);
                             }
                         }
                     }

@@ -17,7 +17,7 @@ internal class SearchEntityOperation : ODataRequestBuilder, ConnectionCommandBas
     if(!StringHelper.GD(sourceTable)) {
       RequestData.AI("id", FormatEntityId(null, sourceTable, GetODataVersionNumber(), false, RequestData, ""));
     }
-    args.UE(operation, RequestData, this);
+    args.CallWithCallback(operation, RequestData, this);
   }
 
   public string GetDescription() {

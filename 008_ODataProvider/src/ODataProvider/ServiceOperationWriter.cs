@@ -12,7 +12,7 @@ namespace ODataProvider
         }
 		public void  WriteServiceOperations(ODataProvider.CommandArguments args)
 		{
-            bool useDynamicProcedures = (bool)this.Connection.xy("UseDynamicStoredProcedures", false);
+            bool useDynamicProcedures = (bool)this.Connection.GetBoolProperty("UseDynamicStoredProcedures", false);
             if (!useDynamicProcedures)
             {
                 return;
@@ -20,7 +20,7 @@ namespace ODataProvider
 
             this.RequestData.AI("getfunctions", "true");
             ODataProvider.SessionOperation operation = new ODataProvider.SessionOperation();
-            args.LJ(operation, this.RequestData);
+            args.CallWithInput(operation, this.RequestData);
             ODataProvider.QueryNode node = operation.GetSession();
             this.WriteOperations(node, args);
 		}

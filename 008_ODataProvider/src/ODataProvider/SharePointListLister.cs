@@ -16,7 +16,7 @@ namespace ODataProvider {
       RequestData.AI("url", ServiceUrl + "_api/lists");
       RequestData.AI("repeatElementXPath", "/feed/entry/");
       // The request calls RegisterEntity for each entry, which fills the lists collection.
-      Context.UE(new HttpRequestExecutor(), RequestData, this);
+      Context.CallWithCallback(new HttpRequestExecutor(), RequestData, this);
 
       using (ColumnEnumerator<BuilderState> enumerator = lists.b()) {
         while (enumerator.MoveNext()) {

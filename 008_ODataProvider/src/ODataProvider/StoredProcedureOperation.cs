@@ -337,7 +337,7 @@ internal class StoredProcedureOperation : ODataRequestBuilder, ConnectionCommand
         RequestData.AI("url", url.ToString());
         RequestData.AI("httpmethod", httpMethod);
         RequestData.AI("postdata", postData);
-        args.LJ(new UrlOperation(), RequestData);
+        args.CallWithInput(new UrlOperation(), RequestData);
       }
     }
   }

@@ -21,7 +21,7 @@ namespace ODataProvider{
 				RequestData.AH("header:name", "X-CSRF-Token");
 				RequestData.AH("header:value", "Fetch");
 			}
-			j.UE(new ClearOperation(), RequestData, this);
+			j.CallWithCallback(new ClearOperation(), RequestData, this);
 			bool flag4 = !tablesFound;
 			if (flag4)
 			{
