@@ -81,14 +81,14 @@ namespace ODataProvider
 		}
 
 		/// <summary>The value under the name at the index, or null.</summary>
-		public string AC(string name, int index)
+		public string GetValueAt(string name, int index)
 		{
 			List<string> list = this.ValuesOf(name, false);
 			return list == null || index < 0 || index >= list.Count ? null : list[index];
 		}
 
 		/// <summary>How many values stand under the name.</summary>
-		public int DM(string name)
+		public int GetIndex(string name)
 		{
 			List<string> list = this.ValuesOf(name, false);
 			return list == null ? 0 : list.Count;
@@ -108,7 +108,7 @@ namespace ODataProvider
 		}
 
 		/// <summary>Sets the value under the name at the index (the values before it made empty as needed).</summary>
-		public void UH(string name, string value, int index)
+		public void SetValueAt(string name, string value, int index)
 		{
 			List<string> list = this.ValuesOf(name, true);
 			while (list.Count <= index) list.Add(null);
@@ -127,7 +127,7 @@ namespace ODataProvider
 		}
 
 		/// <summary>Removes the name and its values; "*" removes all.</summary>
-		public void Dy(string name)
+		public void Remove(string name)
 		{
 			if (name == "*")
 			{
@@ -184,7 +184,7 @@ namespace ODataProvider
 		public NameValueStore DU() { return this.cached.Indexes; }
 
 		/// <summary>Sets the column index map.</summary>
-		public void Dp(NameValueStore indexes) { this.cached.Indexes = indexes; }
+		public void SetColumnMap(NameValueStore indexes) { this.cached.Indexes = indexes; }
 
 		/// <summary>The entries of the result.</summary>
 		public EventQueue Dg() { return this.cached.Entries; }
@@ -207,16 +207,6 @@ namespace ODataProvider
 			else this.AI(name, value);
 		}
 
-		public void SetValueAt(string name, string value, int index) { this.UH(name, value, index); }
-
-		public string GetValueAt(string name, int index) { return this.AC(name, index); }
-
-		/// <summary>How many values stand under the name.</summary>
-		public int GetIndex(string name) { return this.DM(name); }
-
-		/// <summary>Removes the name and its values; "*" removes all.</summary>
-		public void Remove(string name) { this.Dy(name); }
-
 		/// <summary>The item's values as a PropertyBag (the same values: what one sets, the other reads).</summary>
 		public PropertyBag GetResult()
 		{
@@ -231,8 +221,6 @@ namespace ODataProvider
 			entries.AddRange(list);
 			this.Dz(entries);
 		}
-
-		public void SetColumnMap(NameValueStore indexes) { this.Dp(indexes); }
 
 		public void SetRow(EventQueue list) { this.Dz(list); }
 	}

@@ -28,7 +28,7 @@ namespace ODataProvider
 			this.authorization = Get("authorization");
 			this.cookies = Get("cookies");
 			// header:name#/header:value# pairs and header:NAME inputs are sent as headers, cookie:NAME inputs as cookies.
-			for (int i = 0; i < this.item.DM("header:name#"); i++) this.headers.s(this.item.AC("header:name#", i), this.item.AC("header:value#", i) ?? "");
+			for (int i = 0; i < this.item.GetIndex("header:name#"); i++) this.headers.s(this.item.GetValueAt("header:name#", i), this.item.GetValueAt("header:value#", i) ?? "");
 			foreach (string name in this.item.Dw())
 			{
 				if (name.StartsWith("header:", StringComparison.OrdinalIgnoreCase) && !name.EndsWith("#")) this.headers.s(name.Substring(7), Get(name));
@@ -130,10 +130,10 @@ namespace ODataProvider
 		/// <summary>Internal settings of the connection ("name=value": the internalconfig# inputs and those added).</summary>
 		public ValueList<string> c()
 		{
-			int count = this.item.DM("internalconfig#");
+			int count = this.item.GetIndex("internalconfig#");
 			if (count == 0 && this.addedSettings.Count == 0) return null;
 			ValueList<string> settings = new ValueList<string>();
-			for (int i = 0; i < count; i++) settings.Add(this.item.AC("internalconfig#", i));
+			for (int i = 0; i < count; i++) settings.Add(this.item.GetValueAt("internalconfig#", i));
 			settings.AddRange(this.addedSettings);
 			return settings;
 		}
@@ -942,8 +942,8 @@ namespace ODataProvider
 		{
 			foreach (string name in from.Dw())
 			{
-				if (keepExisting && to.DM(name) > 0) continue;
-				to.Dy(name);
+				if (keepExisting && to.GetIndex(name) > 0) continue;
+				to.Remove(name);
 				foreach (string value in from.Do(name)) to.AH(name, value);
 			}
 		}

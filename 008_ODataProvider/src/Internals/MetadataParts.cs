@@ -203,7 +203,7 @@ namespace ODataProvider
 		}
 
 		/// <summary>How many values stand under the name.</summary>
-		public int F(string name) { return Item.DM(name); }
+		public int F(string name) { return Item.GetIndex(name); }
 
 		/// <summary>The names that begin with the prefix ("" all).</summary>
 		public ObjectList2 Z(string prefix)
@@ -258,7 +258,7 @@ namespace ODataProvider
 			foreach (string name in item.Item.Dw())
 			{
 				string target = stripPrefixes && name.IndexOf(':') >= 0 ? name.Substring(name.IndexOf(':') + 1) : name;
-				if (copy.Item.DM(target) > 0) continue;
+				if (copy.Item.GetIndex(target) > 0) continue;
 				foreach (string value in item.Item.Do(name)) copy.Item.AH(target, value);
 			}
 			return copy;

@@ -104,8 +104,8 @@ namespace ODataProvider
 		/// <summary>The index of the text in the builder's text, or -1.</summary>
 		public static int h(this CamlStringBuilder builder, string text) { return builder.ToString().IndexOf(text, StringComparison.Ordinal); }
 
-		/// <summary>Sets the output value under the name at the index (UH).</summary>
-		public static void Ug(this CommandArguments arguments, string name, string value, int index) { arguments.GetWorkItem().UH(name, value, index); }
+		/// <summary>Sets the output value under the name at the index.</summary>
+		public static void Ug(this CommandArguments arguments, string name, string value, int index) { arguments.GetWorkItem().SetValueAt(name, value, index); }
 
 		public static bool HasMoreElements(this KeyEnumerator keys) { return keys.Dn(); }
 

@@ -310,10 +310,10 @@ namespace ODataProvider
 			return value ?? this.GetString(name);
 		}
 
-		public virtual string GetVariableAt(string name, int index) { return this.input.AC(name, index); }
+		public virtual string GetVariableAt(string name, int index) { return this.input.GetValueAt(name, index); }
 
 		/// <summary>How many inputs stand under the name.</summary>
-		public virtual int GetVariableIndex(string name) { return this.input.DM(name); }
+		public virtual int GetVariableIndex(string name) { return this.input.GetIndex(name); }
 
 		public virtual BuilderState GetVariables() { return this.input; }
 

@@ -419,14 +419,14 @@ namespace ODataProvider {
             // fieldname and format entries are written once per distinct internal column, indexed
             // by first appearance. Values are indexed by row number i.
             if (!fieldNames.Contains(mapping.InternalName.ToLower())) {
-              this.RequestData.UH("fieldname", mapping.InternalName, fieldNames.F());
-              this.RequestData.UH("format", string.Concat(mapping.DataType), fieldNames.F());
+              this.RequestData.SetValueAt("fieldname", mapping.InternalName, fieldNames.F());
+              this.RequestData.SetValueAt("format", string.Concat(mapping.DataType), fieldNames.F());
               fieldNames.Add(mapping.InternalName.ToLower());
             }
             string fieldKey = mapping.InternalName.ToLower();
             // With display names on, the row value is read by its own column name; otherwise by
             // the internal name.
-            this.RequestData.UH(fieldKey, row.Dk(useDisplayNames ? columnName : mapping.InternalName), i);
+            this.RequestData.SetValueAt(fieldKey, row.Dk(useDisplayNames ? columnName : mapping.InternalName), i);
           }
         }
         this.PendingErrors.Clear();
@@ -527,7 +527,7 @@ namespace ODataProvider {
         values.Add(errorText);
         values.Add(errorDescription);
         values.Add(itemId);
-        resultRow.Dp(resultColumns);
+        resultRow.SetColumnMap(resultColumns);
         resultRow.Dz(values);
         try {
           connectionInfo.b("LastResultInfo", resultRow);

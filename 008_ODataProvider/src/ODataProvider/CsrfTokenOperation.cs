@@ -17,10 +17,10 @@ internal class CsrfTokenOperation : ODataRequestBuilder, ConnectionCommandBase, 
       url = connection.GetConnectionProperty("url");
     }
 
-    for (int i = 0; i < RequestData.DM("header:name"); i++) {
-      if (RequestData.AC("header:name", i).Equals("X-CSRF-Token")) {
-        RequestData.UH("header:name", null, i);
-        RequestData.UH("header:value", null, i);
+    for (int i = 0; i < RequestData.GetIndex("header:name"); i++) {
+      if (RequestData.GetValueAt("header:name", i).Equals("X-CSRF-Token")) {
+        RequestData.SetValueAt("header:name", null, i);
+        RequestData.SetValueAt("header:value", null, i);
         break;
       }
     }

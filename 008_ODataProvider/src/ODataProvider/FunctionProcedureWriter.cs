@@ -527,7 +527,7 @@ namespace ODataProvider
 
             if (isFirstBound && isCollection && !parameterName.EndsWith("_table") && !ODataProvider.StringHelper.GD(associatedTable))
             {
-                args.GetWorkItem().Dy("*");
+                args.GetWorkItem().Remove("*");
             }
             else
             {

@@ -308,7 +308,7 @@ internal sealed class HttpSchema {
 	internal static HttpRequest GetConnection(CommandArguments args)
 	{
 		BuilderState settings=args.GetVariables();
-		if(settings.DM("connectionpoolkey")<=0)
+		if(settings.GetIndex("connectionpoolkey")<=0)
 		{
 		settings=args.CreateItem();
 		settings.AI("connectionpoolkey","HttpOps");

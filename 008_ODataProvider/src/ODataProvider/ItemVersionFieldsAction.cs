@@ -68,7 +68,7 @@ namespace ODataProvider
                     rows[i] = CreateRow();
 
                     BuilderState row = rows[i];
-                    row.Dp(columnMap);
+                    row.SetColumnMap(columnMap);
 
                     EventQueue rowValues = new EventQueue();
                     rowValues.vQ(columnCount);

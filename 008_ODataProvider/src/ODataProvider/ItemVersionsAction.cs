@@ -86,7 +86,7 @@ namespace ODataProvider
         public void ProcessVersions(ParsedEntry entry)
         {
             this.context.GetWorkItem().DB(true);
-            this.context.GetWorkItem().Dp(columnMap);
+            this.context.GetWorkItem().SetColumnMap(columnMap);
 
             EventQueue row = new EventQueue();
             row.vQ(columnMap.e());

@@ -344,7 +344,7 @@ namespace ODataProvider
                 {
                     am = aw.Current;
                     au = Context.GetWorkItem();
-                    au.Dy("*");
+                    au.Remove("*");
                     au.DR(am);
                     Context.PushResult();
                 }

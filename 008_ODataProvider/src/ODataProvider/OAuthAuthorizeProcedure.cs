@@ -271,8 +271,8 @@ namespace ODataProvider{
 						}
 					}
 				}
-				state.Dy("postdata");
-				state.Dy("url");
+				state.Remove("postdata");
+				state.Remove("url");
 			}
 			if (!StringHelper.GD(connection.GetConnectionProperty("_persist_sapbotoken"))) {
 				state.AH("header:name", "X-SAP-LogonToken");

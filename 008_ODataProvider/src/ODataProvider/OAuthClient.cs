@@ -1642,7 +1642,7 @@ internal class OAuthClient
             return null;
         }
 
-        hasState = state.DM("connectionpoolkey") > 0;
+        hasState = state.GetIndex("connectionpoolkey") > 0;
         if (!hasState)
         {
             state.AI("connectionpoolkey", "OAuthOputils");

@@ -31,7 +31,7 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 			isNavigationTable=true;tableHref=table.GetExtraInfo("other:TableHref");parentName=TextHelper.Substring(tableHref,0,tableHref.LastIndexOf('/'));parentName=TextHelper.Substring(parentName,parentName.LastIndexOf('/')+1);args.CallWithInput(operation,RequestData);
 		} else {
 			if(TableName!=null&&!TableName.Equals(EntitySetName))RequestData.AI("entityset",EntitySetName);
-			if(allowResourceUrl) {RequestData.AI("_odataserviceurl",Connection.GetConnectionProperty("_odataserviceurl"));isResourceUrl=table!=null&&StringHelper.ToBool(table.GetExtraInfo("other:IsResourceURL"),false);if(isResourceUrl)RequestData.AI("_odatatablefeeddata",Connection.GetConnectionProperty("_odatatablefeeddata"));else RequestData.Dy("_odatatablefeeddata");}
+			if(allowResourceUrl) {RequestData.AI("_odataserviceurl",Connection.GetConnectionProperty("_odataserviceurl"));isResourceUrl=table!=null&&StringHelper.ToBool(table.GetExtraInfo("other:IsResourceURL"),false);if(isResourceUrl)RequestData.AI("_odatatablefeeddata",Connection.GetConnectionProperty("_odatatablefeeddata"));else RequestData.Remove("_odatatablefeeddata");}
 			args.CallWithInput(operation,RequestData);
 		}
 		columnSize=Connection.GetConnectionProperty("ColumnSize");defaultColumnSize=Connection.GetConnectionProperty("DefaultColumnSize");if(!StringHelper.GD(TableName))LoadTableRenames();

@@ -330,8 +330,8 @@ namespace ODataProvider {
           // The expand URL is a single request, so top, skip and client-side paging are dropped
           // for it.
           if ( UseClientSidePaging ) {
-            RequestData.Dy( "top" );
-            RequestData.Dy( "skip" );
+            RequestData.Remove( "top" );
+            RequestData.Remove( "skip" );
             UseClientSidePaging = false;
           }
         }
@@ -537,9 +537,9 @@ namespace ODataProvider {
       // Without $expand the URL is not a navigation push, so navigation state from earlier
       // requests is cleared.
       if ( !url.Contains( "$expand=" ) ) {
-        RequestData.Dy( "pushonnavigation" );
-        RequestData.Dy( "parentType" );
-        RequestData.Dy( "navigationType" );
+        RequestData.Remove( "pushonnavigation" );
+        RequestData.Remove( "parentType" );
+        RequestData.Remove( "navigationType" );
         this.PushedNavigationName = "";
       }
 
@@ -553,13 +553,13 @@ namespace ODataProvider {
       CamlStringBuilder collections = new CamlStringBuilder();
       // Indexes continue after any element-map entries already present, so earlier mappings are
       // not overwritten.
-      int mapIndex = state.DM( "elementmap:path" );
+      int mapIndex = state.GetIndex( "elementmap:path" );
 
       foreach ( EvdeFen.Sql.ColumnInfo column in columns ) {
         if ( isNavigation && column.GetIsKey() ) {
           if ( !StringHelper.GD( column.GetExtraInfo( "other:internalcolumnname" ) ) && !StringHelper.GD( column.GetExtraInfo( "other:parententityset" ) ) ) {
-            state.UH( "elementmap:path", column.GetExtraInfo( "other:internalcolumnname" ), mapIndex );
-            state.UH( "elementmap:name", column.GetColumnName(), mapIndex++ );
+            state.SetValueAt( "elementmap:path", column.GetExtraInfo( "other:internalcolumnname" ), mapIndex );
+            state.SetValueAt( "elementmap:name", column.GetColumnName(), mapIndex++ );
           }
         } else {
           if ( StringHelper.ToBool( column.GetExtraInfo( "other:iscollection" ), false ) ) {

@@ -516,7 +516,7 @@ namespace ODataProvider {
 			{
 				this.Context.GetWorkItem().DB(true);
 				this.Context.GetWorkItem().Dz(row.Dg());
-				this.Context.GetWorkItem().Dp(row.DU());
+				this.Context.GetWorkItem().SetColumnMap(row.DU());
 			}
 			flag = !remap;
 			if ( !flag )
@@ -661,18 +661,18 @@ namespace ODataProvider {
 			string headerValueKey = "odata:header_value";
 			string url = "";
 			bool flag;
-			for ( int responseIndex = 0;  (responseIndex < response.DM(nameKey)); responseIndex++ ) {
-				string responseValue = response.AC(valueKey, responseIndex);
-				for ( int headerIndex = 0;  (headerIndex < request.DM(headerNameKey)); headerIndex++ ) {
-					flag = !StringHelper.EqualsIgnoreCase(responseValue, request.AC(headerNameKey, headerIndex));
+			for ( int responseIndex = 0;  (responseIndex < response.GetIndex(nameKey)); responseIndex++ ) {
+				string responseValue = response.GetValueAt(valueKey, responseIndex);
+				for ( int headerIndex = 0;  (headerIndex < request.GetIndex(headerNameKey)); headerIndex++ ) {
+					flag = !StringHelper.EqualsIgnoreCase(responseValue, request.GetValueAt(headerNameKey, headerIndex));
 					if ( !flag )
 					{
-						string headerValue = request.AC(headerValueKey, headerIndex);
+						string headerValue = request.GetValueAt(headerValueKey, headerIndex);
 						flag = StringHelper.GD(headerValue);
 						if ( !flag )
 						{
 							query.vQ(((query.X() > 0) ? "&" : "") + "");
-							query.vQ(response.AC(nameKey, responseIndex));
+							query.vQ(response.GetValueAt(nameKey, responseIndex));
 							query.vQ("=");
 							query.vQ(StringHelper.UrlEncode(headerValue));
 						}
@@ -688,10 +688,10 @@ namespace ODataProvider {
 			if ( !flag )
 			{
 				url = request.Dk("fullurl");
-				flag = !url.Contains(response.AC(nameKey, 0));
+				flag = !url.Contains(response.GetValueAt(nameKey, 0));
 				if ( !flag )
 				{
-					url = TextHelper.Substring(url, 0, url.IndexOf(response.AC(nameKey, 0)));
+					url = TextHelper.Substring(url, 0, url.IndexOf(response.GetValueAt(nameKey, 0)));
 				}
 				flag = url.EndsWith("?") || url.EndsWith("&");
 				if ( !flag )
@@ -996,7 +996,7 @@ namespace ODataProvider {
 		{
 			for ( int index = 0;  (index < names.Length); index++ ) {
 				string name = names[index];
-				string value = row.AC(name, 0);
+				string value = row.GetValueAt(name, 0);
 				bool flag = !(value == null);
 				if ( !flag )
 				{
@@ -1165,17 +1165,17 @@ namespace ODataProvider {
 				relatedNamespace = "http://schemas.microsoft.com/ado/2007/08/dataservices";
 			}
 			for ( int index = 0;  (index < rows.Length); index++ ) {
-				flag = !this.SupportsBinds || !this.UseIdUrl || StringHelper.GD(rows[index].AC("id", 0));
+				flag = !this.SupportsBinds || !this.UseIdUrl || StringHelper.GD(rows[index].GetValueAt("id", 0));
 				if ( !flag )
 				{
-					references.Add(rows[index].AC("id", 0));
+					references.Add(rows[index].GetValueAt("id", 0));
 				}
 				else
 				{
-					flag = !this.SupportsBinds || this.UseIdUrl || StringHelper.GD(rows[index].AC("odata_bind", 0));
+					flag = !this.SupportsBinds || this.UseIdUrl || StringHelper.GD(rows[index].GetValueAt("odata_bind", 0));
 					if ( !flag )
 					{
-						references.Add(rows[index].AC("odata_bind", 0));
+						references.Add(rows[index].GetValueAt("odata_bind", 0));
 					}
 					else
 					{
@@ -1281,13 +1281,13 @@ namespace ODataProvider {
 			ColumnInfo[] list = tableColumns;
 			for ( int index = 0;  (index < list.Length); index++ ) {
 				ColumnInfo column = list[index];
-				bool flag = !column.GetIsKey() || row.DM(column.GetColumnName()) == 1;
+				bool flag = !column.GetIsKey() || row.GetIndex(column.GetColumnName()) == 1;
 				if ( !flag )
 				{
 					complete = false;
 					break;
 				}
-				flag = column.GetIsKey() || row.DM(column.GetColumnName()) < 1;
+				flag = column.GetIsKey() || row.GetIndex(column.GetColumnName()) < 1;
 				if ( !flag )
 				{
 					complete = false;
@@ -1768,23 +1768,23 @@ namespace ODataProvider {
 		
 		protected internal static void ReadSessionHeaders(bool refresh, SharePointConnection2 connection, BuilderState response)
 		{
-			bool flag = (!refresh || !StringHelper.GD(connection.GetConnectionProperty("_sapcsrftoken"))) && !StringHelper.GD(connection.GetConnectionProperty("_DetectedODataVersion")) || !(response.DM("odata:header_name") > 0);
+			bool flag = (!refresh || !StringHelper.GD(connection.GetConnectionProperty("_sapcsrftoken"))) && !StringHelper.GD(connection.GetConnectionProperty("_DetectedODataVersion")) || !(response.GetIndex("odata:header_name") > 0);
 			if ( !flag )
 			{
-				int count = response.DM("odata:header_name");
+				int count = response.GetIndex("odata:header_name");
 				for ( int index = 0;  (index < count); index++ ) {
-					string headerName = response.AC("odata:header_name", index);
+					string headerName = response.GetValueAt("odata:header_name", index);
 					flag = !StringHelper.GD(connection.GetConnectionProperty("_sapcsrftoken")) || StringHelper.GD(headerName) || !StringHelper.EqualsIgnoreCase(headerName, "X-CSRF-Token");
 					if ( !flag )
 					{
-						connection.SetConnectionProperty("_sapcsrftoken", response.AC("odata:header_value", index));
+						connection.SetConnectionProperty("_sapcsrftoken", response.GetValueAt("odata:header_value", index));
 					}
 					else
 					{
 						flag = !StringHelper.GD(connection.GetConnectionProperty("_sapcookie")) || StringHelper.GD(headerName) || !StringHelper.EqualsIgnoreCase(headerName, "cookies");
 						if ( !flag )
 						{
-							connection.SetConnectionProperty("_sapcookie", response.AC("odata:header_value", index));
+							connection.SetConnectionProperty("_sapcookie", response.GetValueAt("odata:header_value", index));
 						}
 						else
 						{
@@ -1792,7 +1792,7 @@ namespace ODataProvider {
 							flag = !StringHelper.GD(connection.GetConnectionProperty("_DetectedODataVersion")) || StringHelper.GD(headerName) || !StringHelper.EqualsIgnoreCase(headerName, "OData-Version");
 							if ( !flag )
 							{
-								version = response.AC("odata:header_value", index);
+								version = response.GetValueAt("odata:header_value", index);
 								flag = version.IndexOf(';') <= -1;
 								if ( !flag )
 								{
@@ -1805,7 +1805,7 @@ namespace ODataProvider {
 								flag = !StringHelper.GD(connection.GetConnectionProperty("_DetectedODataVersion")) || StringHelper.GD(headerName) || !StringHelper.EqualsIgnoreCase(headerName, "DataServiceVersion");
 								if ( !flag )
 								{
-									version = response.AC("odata:header_value", index);
+									version = response.GetValueAt("odata:header_value", index);
 									flag = version.IndexOf(';') <= -1;
 									if ( !flag )
 									{
@@ -1831,12 +1831,12 @@ namespace ODataProvider {
 			flag = !StringHelper.GD(this.Connection.GetConnectionProperty("_sapcsrftoken")) && !StringHelper.GD(this.Connection.GetConnectionProperty("_sapcookie"));
 			if ( !flag )
 			{
-				for ( int index = 0;  (index < this.RequestData.DM("header:name")); index++ ) {
-					flag = !this.RequestData.AC("header:name", index).Equals("X-CSRF-Token");
+				for ( int index = 0;  (index < this.RequestData.GetIndex("header:name")); index++ ) {
+					flag = !this.RequestData.GetValueAt("header:name", index).Equals("X-CSRF-Token");
 					if ( !flag )
 					{
-						this.RequestData.UH("header:name", (string) null, index);
-						this.RequestData.UH("header:value", (string) null, index);
+						this.RequestData.SetValueAt("header:name", (string) null, index);
+						this.RequestData.SetValueAt("header:value", (string) null, index);
 						break;
 					}
 				}

@@ -522,8 +522,8 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
       while (names.Dn()) {
         index++;
         String name = (String) names.DS();
-        args.GetWorkItem().UH("odata:header_name", name, index);
-        args.GetWorkItem().UH("odata:header_value", (String) headers.r(name), index);
+        args.GetWorkItem().SetValueAt("odata:header_name", name, index);
+        args.GetWorkItem().SetValueAt("odata:header_value", (String) headers.r(name), index);
       }
     }
     if (cookies != null) {
@@ -535,8 +535,8 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
         cookieText.vQ(cookieText.X() > 0 ? "; " : "").vQ(name).vQ("=").vQ(cookies.r(name));
       }
       index++;
-      args.GetWorkItem().UH("odata:header_name", "cookies", index);
-      args.GetWorkItem().UH("odata:header_value", cookieText.ToString(), index);
+      args.GetWorkItem().SetValueAt("odata:header_name", "cookies", index);
+      args.GetWorkItem().SetValueAt("odata:header_value", cookieText.ToString(), index);
     }
     args.PushResult();
   }

@@ -132,7 +132,7 @@ internal abstract class RequestBase : ProtocolBase
 			}
 			if (args.GetVariableIndex("internalconfig") > 0)
 			{
-				int configCount = args.GetVariables().DM("internalconfig");
+				int configCount = args.GetVariables().GetIndex("internalconfig");
 				InternalConfig = new string[configCount];
 				for (int index = 0; index < configCount; index++)
 				{
@@ -142,7 +142,7 @@ internal abstract class RequestBase : ProtocolBase
 			RecordToFile = args.GetVariable("recordtofile");
 			if (args.GetVariableIndex("header:name") > 0)
 			{
-				int nameCount = args.GetVariables().DM("header:name");
+				int nameCount = args.GetVariables().GetIndex("header:name");
 				int valueCount = args.GetVariableIndex("header:value");
 				if (nameCount != valueCount)
 				{

@@ -244,7 +244,7 @@ namespace ODataProvider
 				///
 				ObjectList2 row = new ObjectList2();
 				row.vQ(index.e());
-				Context.GetWorkItem().Dp(index);
+				Context.GetWorkItem().SetColumnMap(index);
 				for (int fieldIndex = 0; fieldIndex < fieldNames.F(); fieldIndex++)
 				{
 					string fieldName = (string)fieldNames.vJ(fieldIndex);
@@ -558,9 +558,9 @@ namespace ODataProvider
 				try
 				{
 					EvdeFen.Sql.ColumnInfo[] columns = ColumnInfoProvider.n(Connection, table.GetCatalog(), table.GetSchema(), table.GetName());
-					RequestData.Dy("name");
-					RequestData.Dy("value");
-					RequestData.Dy("format");
+					RequestData.Remove("name");
+					RequestData.Remove("value");
+					RequestData.Remove("format");
 					foreach (EvdeFen.Sql.ColumnInfo column in columns)
 					{
 						string columnName = column.GetColumnName();

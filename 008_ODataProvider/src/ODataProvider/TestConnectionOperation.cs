@@ -31,7 +31,7 @@ namespace ODataProvider{
 
 		public virtual void ProcessTablesResponse(BuilderState j)
 		{
-			bool flag = j.DM("href") != 0 || tablesFound;
+			bool flag = j.GetIndex("href") != 0 || tablesFound;
 			if (flag)
 			{
 				tablesFound = true;

@@ -675,9 +675,9 @@ namespace ODataProvider {
 				if (IsCacheContent()) {
 					item.DB(true);
 					item.Dz((EventQueue) resultRows.vS(row));
-					item.Dp(indexes);
+					item.SetColumnMap(indexes);
 				} else {
-					item.Dy("*");
+					item.Remove("*");
 					BuilderState values = itemContext.CreateItem();
 					KeyEnumerator columns = indexes.i();
 					EventQueue cells = (EventQueue) resultRows.vS(row);
@@ -762,7 +762,7 @@ namespace ODataProvider {
 				if (IsCacheContent()) {
 					item.DB(true);
 					item.Dz((EventQueue) resultRows.vS(rowIndex));
-					item.Dp(indexes);
+					item.SetColumnMap(indexes);
 				} else {
 					KeyEnumerator columns = indexes.i();
 					EventQueue cells = (EventQueue) resultRows.vS(rowIndex);

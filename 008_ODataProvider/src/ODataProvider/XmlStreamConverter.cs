@@ -459,7 +459,7 @@ namespace ODataProvider {
 				BuilderState row = this.context.GetWorkItem();
 				row.DB(true);
 				row.Dz(this.outputBuffer.TakeRow());
-				row.Dp(this.outputBuffer.GetColumns());
+				row.SetColumnMap(this.outputBuffer.GetColumns());
 				if (this.itemHandler == null) {
 					this.context.PushResult();
 				} else {

@@ -201,7 +201,7 @@ namespace ODataProvider
 			ArgumentWrapper received = new ArgumentWrapper(copy);
 			received.DB(item.Item.Dx());
 			received.Dz(item.Item.Dg());
-			received.Dp(item.Item.DU());
+			received.SetColumnMap(item.Item.DU());
 			try
 			{
 				receive.Invoke(callback, new object[] { received });
