@@ -31,8 +31,8 @@ namespace SharePoint.Tests
 
             List<BuilderState> items = reader.GetItems();
             Assert.Equal(2, items.Count);
-            Assert.Equal(new[] { "1", "Write", "first & <only>" }, new[] { items[0].Dk("ID"), items[0].Dk("Title"), items[0].Dk("Note") });
-            Assert.Equal(new[] { "2", "Read" }, new[] { items[1].Dk("ID"), items[1].Dk("Title") });
+            Assert.Equal(new[] { "1", "Write", "first & <only>" }, new[] { items[0].GetValue("ID"), items[0].GetValue("Title"), items[0].GetValue("Note") });
+            Assert.Equal(new[] { "2", "Read" }, new[] { items[1].GetValue("ID"), items[1].GetValue("Title") });
         }
 
         [Theory]
@@ -51,8 +51,8 @@ namespace SharePoint.Tests
             reader.FeedString("<feed><entry><title>T1</title><author id=\"7\"><name>Ann</name><email>a@x</email><email>b@x</email></author></entry></feed>");
 
             BuilderState item = Assert.Single(reader.GetItems());
-            Assert.Equal("T1", item.Dk("Title"));
-            Assert.Equal(fragment, item.Dk("Author"));
+            Assert.Equal("T1", item.GetValue("Title"));
+            Assert.Equal(fragment, item.GetValue("Author"));
         }
 
         [Fact]
@@ -64,7 +64,7 @@ namespace SharePoint.Tests
             reader.SetRootPath(columns, "/items/item", false);
             reader.FeedString("<items><item><time zone=\"UTC+01:00\">10:30</time></item></items>");
 
-            Assert.Equal("10:30", Assert.Single(reader.GetItems()).Dk("Local"));
+            Assert.Equal("10:30", Assert.Single(reader.GetItems()).GetValue("Local"));
         }
 
         [Fact]
@@ -76,7 +76,7 @@ namespace SharePoint.Tests
                 "<link rel=\"next\" href=\"http://127.0.0.1/_api/web/lists?$skiptoken=2\"/></feed>");
 
             Assert.Equal("http://127.0.0.1/_api/web/lists?$skiptoken=2", reader.NextLink);
-            Assert.Equal("Tasks", Assert.Single(reader.GetItems()).Dk("title"));
+            Assert.Equal("Tasks", Assert.Single(reader.GetItems()).GetValue("title"));
         }
     }
 }

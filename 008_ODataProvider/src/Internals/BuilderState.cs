@@ -71,10 +71,7 @@ namespace ODataProvider
 		public void SetQualifiedNames(bool value) { this.qualifiedNames = value; }
 
 		/// <summary>The (first) value under the name, or null.</summary>
-		public string GetValue(string name) { return this.Dk(name); }
-
-		/// <summary>The (first) value under the name, or null.</summary>
-		public string Dk(string name)
+		public string GetValue(string name)
 		{
 			List<string> list = this.ValuesOf(name, false);
 			return list == null || list.Count == 0 ? null : list[0];

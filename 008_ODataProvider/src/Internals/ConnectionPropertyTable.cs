@@ -46,7 +46,7 @@ namespace ODataProvider
 		/// <summary>Puts the rows in order of their names (added rows among the others), case ignored.</summary>
 		public void G()
 		{
-			List<BuilderState> ordered = this.rows.OrderBy(row => row.Dk("Name") ?? "", StringComparer.OrdinalIgnoreCase).ToList();
+			List<BuilderState> ordered = this.rows.OrderBy(row => row.GetValue("Name") ?? "", StringComparer.OrdinalIgnoreCase).ToList();
 			this.rows = new ValueList<BuilderState>(ordered);
 		}
 

@@ -424,9 +424,9 @@ namespace ODataProvider
 			for (int i = 0; i < rows.Count; i++)
 			{
 				BuilderState row = rows[i];
-				string name = row.Dk("ColumnName") ?? row.Dk("name");
+				string name = row.GetValue("ColumnName") ?? row.GetValue("name");
 				if (StringHelper.GD(name)) continue;
-				int size = StringHelper.ToInt(row.Dk("Length"), 2000);
+				int size = StringHelper.ToInt(row.GetValue("Length"), 2000);
 				columns.Y(new ColumnInfo(name, ColumnInfo.DATA_TYPE_VARCHAR, size));
 			}
 			return columns;

@@ -42,7 +42,7 @@ namespace ODataProvider
 
 		private StringDictionary<string, string> cookieInputs;
 
-		private string Get(string name) { return this.item.Dk(name); }
+		private string Get(string name) { return this.item.GetValue(name); }
 
 		private int GetInt(string name, int value)
 		{
@@ -965,7 +965,7 @@ namespace ODataProvider
 			string prefix = pattern.TrimEnd('*');
 			NameValueStore values = new NameValueStore();
 			foreach (string name in item.Dw())
-				if (name.StartsWith(prefix, StringComparison.OrdinalIgnoreCase)) values.s(name.Substring(prefix.Length), item.Dk(name));
+				if (name.StartsWith(prefix, StringComparison.OrdinalIgnoreCase)) values.s(name.Substring(prefix.Length), item.GetValue(name));
 			return values;
 		}
 

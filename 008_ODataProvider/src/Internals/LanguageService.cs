@@ -40,7 +40,7 @@ namespace ODataProvider
 		{
 			foreach (string name in connection.Dw())
 			{
-				if (name.StartsWith("OAuth", StringComparison.OrdinalIgnoreCase) && GD(settings.Dk(name))) settings.AI(name, connection.Dk(name));
+				if (name.StartsWith("OAuth", StringComparison.OrdinalIgnoreCase) && GD(settings.GetValue(name))) settings.AI(name, connection.GetValue(name));
 			}
 		}
 	}

@@ -92,7 +92,7 @@ namespace ODataProvider
 			ColumnInfo[] metadata = GetMetadata();
 			if (colIndex < 0 || colIndex >= metadata.Length) throw new IndexOutOfRangeException();
 			if (position < 0 || position >= rows.Count) throw new InvalidOperationException("There is no row to read.");
-			return rows[position].Dk(metadata[colIndex].GetColumnName());
+			return rows[position].GetValue(metadata[colIndex].GetColumnName());
 		}
 
 		public override object GetTypedValue(int colIndex, int dataType) { return GetValue(colIndex); }
@@ -227,9 +227,9 @@ namespace ODataProvider
 		}
 
 		/// <summary>The (first) value under the name, or null.</summary>
-		public string m(string name) { return this.Item.Dk(name); }
+		public string m(string name) { return this.Item.GetValue(name); }
 
-		public string Get(string name) { return this.Item.Dk(name); }
+		public string Get(string name) { return this.Item.GetValue(name); }
 
 		/// <summary>Sets the value under the name.</summary>
 		public void AU(string name, string value) { this.Item.AI(name, value); }

@@ -75,8 +75,8 @@ namespace ODataProvider
 
 	internal static class OAuthFlowForms
 	{
-		/// <summary>The item's (first) value under the name (Dk).</summary>
-		public static string GetProperty(this BuilderState item, string name) { return item.Dk(name); }
+		/// <summary>The item's (first) value under the name.</summary>
+		public static string GetProperty(this BuilderState item, string name) { return item.GetValue(name); }
 
 		/// <summary>The item's names that fit the pattern (prefix*).</summary>
 		public static string[] GetPropertyNames(this BuilderState item, string pattern)

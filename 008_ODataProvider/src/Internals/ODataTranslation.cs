@@ -131,7 +131,7 @@ namespace ODataProvider
 		/// <summary>The count of a count-only answer under the SELECT's COUNT column (its alias, else its name).</summary>
 		public static void tu(BuilderState result, SqlCollection<SqlColumn> columns)
 		{
-			string count = result.Dk("count");
+			string count = result.GetValue("count");
 			if (StringHelper.GD(count) || columns == null) return;
 			foreach (SqlColumn column in columns)
 			{

@@ -154,9 +154,9 @@ namespace ODataProvider
 			for (int i = 0; i < rows.Count; i++)
 			{
 				BuilderState row = rows[i];
-				string name = row.Dk("ColumnName") ?? row.Dk("BaseColumnName");
-				int dataType = TypeNameMapper.Code(row.Dk("DataType") ?? row.Dk("TypeName"));
-				int size = StringHelper.ToInt(row.Dk("ColumnSize") ?? row.Dk("Length"), 2000);
+				string name = row.GetValue("ColumnName") ?? row.GetValue("BaseColumnName");
+				int dataType = TypeNameMapper.Code(row.GetValue("DataType") ?? row.GetValue("TypeName"));
+				int size = StringHelper.ToInt(row.GetValue("ColumnSize") ?? row.GetValue("Length"), 2000);
 				columns[i] = new EvdeFen.Sql.ColumnInfo(tableName, tableName, name, name, dataType, size);
 			}
 			return columns;

@@ -66,11 +66,11 @@ namespace ODataProvider
 			List<TableInfo> tables = new List<TableInfo>();
 			foreach (BuilderState row in Run(script, null, new PropertyBag(), null, null))
 			{
-				string tableName = row.Dk("TableName");
+				string tableName = row.GetValue("TableName");
 				if (name != null && !StringHelper.EqualsIgnoreCase(name, tableName)) continue;
 				System.Collections.Hashtable extra = new System.Collections.Hashtable(StringComparer.OrdinalIgnoreCase);
-				foreach (string key in row.Dw()) extra[key] = row.Dk(key);
-				tables.Add(new TableInfo(connection.GetCatalogName(), connection.GetSchemaName(), tableName, type, null, row.Dk("Description"), false, extra));
+				foreach (string key in row.Dw()) extra[key] = row.GetValue(key);
+				tables.Add(new TableInfo(connection.GetCatalogName(), connection.GetSchemaName(), tableName, type, null, row.GetValue("Description"), false, extra));
 			}
 			return tables.ToArray();
 		}
@@ -84,9 +84,9 @@ namespace ODataProvider
 			foreach (BuilderState row in Run("SYS_TABLECOLUMNS.RSD", null, input, null, null))
 			{
 				ColumnIndexMap extra = new ColumnIndexMap();
-				foreach (string key in row.Dw()) if (key.StartsWith("other:", StringComparison.OrdinalIgnoreCase)) extra[key] = row.Dk(key);
-				columns.Add(ColumnInfoFactory.C(connection.GetCatalogName(), connection.GetSchemaName(), table, row.Dk("ColumnName"), row.Dk("ColumnSize"), columns.Count, row.Dk("DataTypeName") ?? row.Dk("DataType"),
-					StringHelper.ToBool(row.Dk("IsKey"), false), StringHelper.ToBool(row.Dk("IsReadOnly"), false), null, row.Dk("Description"), null, null, false, null, false, false, null, extra));
+				foreach (string key in row.Dw()) if (key.StartsWith("other:", StringComparison.OrdinalIgnoreCase)) extra[key] = row.GetValue(key);
+				columns.Add(ColumnInfoFactory.C(connection.GetCatalogName(), connection.GetSchemaName(), table, row.GetValue("ColumnName"), row.GetValue("ColumnSize"), columns.Count, row.GetValue("DataTypeName") ?? row.GetValue("DataType"),
+					StringHelper.ToBool(row.GetValue("IsKey"), false), StringHelper.ToBool(row.GetValue("IsReadOnly"), false), null, row.GetValue("Description"), null, null, false, null, false, false, null, extra));
 			}
 			return columns.ToArray();
 		}
@@ -128,7 +128,7 @@ namespace ODataProvider
 			{
 				PropertyBag keyInput = new PropertyBag();
 				keyInput.AU("table", table);
-				foreach (ColumnInfo key in keys) keyInput.AU(key.GetExtraInfo("other:internalcolumnname") ?? key.GetColumnName(), row.Dk(key.GetColumnName()));
+				foreach (ColumnInfo key in keys) keyInput.AU(key.GetExtraInfo("other:internalcolumnname") ?? key.GetColumnName(), row.GetValue(key.GetColumnName()));
 				changed += Affected(Run("SYS_DATA.RSD", parsed.GetUpdate() != null ? "MERGE" : "DELETE", keyInput, parsed, parameters));
 			}
 			return new ResultSetOperation(changed);
@@ -138,7 +138,7 @@ namespace ODataProvider
 		private static int Affected(List<BuilderState> rows)
 		{
 			int affected = 0;
-			foreach (BuilderState row in rows) affected += StringHelper.ToInt(row.Dk("@affectedrows"), 0);
+			foreach (BuilderState row in rows) affected += StringHelper.ToInt(row.GetValue("@affectedrows"), 0);
 			return affected;
 		}
 

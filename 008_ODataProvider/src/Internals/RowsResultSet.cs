@@ -40,7 +40,7 @@ namespace ODataProvider
 		{
 			if (colIndex < 0 || colIndex >= columns.Length) throw new IndexOutOfRangeException();
 			if (position < 0 || position >= rows.Length) throw new InvalidOperationException("There is no row to read.");
-			string text = rows[position].Dk(columns[colIndex].GetColumnName());
+			string text = rows[position].GetValue(columns[colIndex].GetColumnName());
 			if (text == null) return null;
 			int i; long l; double d; decimal m; DateTime t;
 			switch (dataType)

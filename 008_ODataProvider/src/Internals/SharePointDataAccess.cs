@@ -191,7 +191,7 @@ namespace ODataProvider
 			foreach (BuilderState row in rows)
 			{
 				PropertyBag input = WriteInputs(table);
-				input.AU(key.GetColumnName(), row.Dk(key.GetColumnName()));
+				input.AU(key.GetColumnName(), row.GetValue(key.GetColumnName()));
 				if (parsed.GetDelete() != null)
 				{
 					RunOperation(new DeleteListItemOperation(), input, parsed, parameters);
@@ -380,7 +380,7 @@ namespace ODataProvider
 				{
 					SqlColumn column = spec.GetExpr() as SqlColumn;
 					if (column == null) continue;
-					object x = a.Dk(column.GetColumnName()), y = b.Dk(column.GetColumnName());
+					object x = a.GetValue(column.GetColumnName()), y = b.GetValue(column.GetColumnName());
 					int result = x == null ? (y == null ? 0 : -1) : y == null ? 1 : ComparisonHelper.Order(x, y);
 					if (result != 0) return spec.GetOrder() == SortOrder.Desc ? -result : result;
 				}
@@ -441,7 +441,7 @@ namespace ODataProvider
 			}
 			// A function (a SqlColumn too) is no column of the row: refused as the engine refuses an expression it does not evaluate in memory.
 			if (expression is SqlColumn && !(expression is SqlGeneralColumn)) throw new NotSupportedException("The expression " + expression + " is not evaluated in memory.");
-			if (expression is SqlColumn) return row.Dk(((SqlColumn)expression).GetColumnName());
+			if (expression is SqlColumn) return row.GetValue(((SqlColumn)expression).GetColumnName());
 			if (expression is SqlExpressionList)
 			{
 				SqlExpression[] items = ((SqlExpressionList)expression).GetExprList();
@@ -630,33 +630,33 @@ namespace ODataProvider
 			else if (view[0] == "Permissions")
 			{
 				// With an ItemID the script lists the item's members (sharepointadoListMembers), which this provider does not have.
-				if (!StringHelper.GD(input.Dk("ItemID"))) throw ErrorFactory2.Create("ExecutionException", "The members of an item (Permissions with an ItemID) are not listed in this build.");
+				if (!StringHelper.GD(input.GetValue("ItemID"))) throw ErrorFactory2.Create("ExecutionException", "The members of an item (Permissions with an ItemID) are not listed in this build.");
 				new ObjectPermissionsActivity().Execute(args);
 			}
 			else if (view[0] == "Subsites") new GetSubsite().Execute(args);
 			else if (view[0] == "FileVersions")
 			{
-				if (StringHelper.GD(input.Dk("Library"))) throw ErrorFactory2.Create("ExecutionException", "A Library must be specified when selecting available file versions from FileVersions.");
-				if (StringHelper.GD(input.Dk("File"))) throw ErrorFactory2.Create("ExecutionException", "A File must be specified when selecting the available file versions from FileVersions.");
+				if (StringHelper.GD(input.GetValue("Library"))) throw ErrorFactory2.Create("ExecutionException", "A Library must be specified when selecting available file versions from FileVersions.");
+				if (StringHelper.GD(input.GetValue("File"))) throw ErrorFactory2.Create("ExecutionException", "A File must be specified when selecting the available file versions from FileVersions.");
 				new ListFileVersions().Execute(args);
 			}
 			else if (view[0] == "Attachments")
 			{
-				if (StringHelper.GD(input.Dk("List")) || StringHelper.GD(input.Dk("ItemID"))) throw ErrorFactory2.Create("ExecutionException", "Both a List and an ItemId must be specified to return Attachments.");
+				if (StringHelper.GD(input.GetValue("List")) || StringHelper.GD(input.GetValue("ItemID"))) throw ErrorFactory2.Create("ExecutionException", "Both a List and an ItemId must be specified to return Attachments.");
 				new ListAttachmentsActivity().Execute(args);
 			}
 			else
 			{
-				if (StringHelper.GD(input.Dk("List")) && StringHelper.GD(input.Dk("ID"))) throw ErrorFactory2.Create("ExecutionException", "Please specify the List you are requesting Views for in your query.");
+				if (StringHelper.GD(input.GetValue("List")) && StringHelper.GD(input.GetValue("ID"))) throw ErrorFactory2.Create("ExecutionException", "Please specify the List you are requesting Views for in your query.");
 				args.GetRows().AddRange(RunViewOperation("spsListViews", input, null, parameters));
 			}
 			List<BuilderState> rows = new List<BuilderState>();
 			foreach (BuilderState row in args.GetRows())
 			{
-				for (int i = 2; i < view.Length; i++) if (input.Dk(view[i]) != null) row.AI(view[i], input.Dk(view[i]));
-				string url = row.Dk("Url");
+				for (int i = 2; i < view.Length; i++) if (input.GetValue(view[i]) != null) row.AI(view[i], input.GetValue(view[i]));
+				string url = row.GetValue("Url");
 				if (url != null) row.AI("Name", url.Substring(url.LastIndexOf('/') + 1));
-				if (view[0] == "FileVersions") row.AI("ID", row.Dk("version"));
+				if (view[0] == "FileVersions") row.AI("ID", row.GetValue("version"));
 				rows.Add(row);
 			}
 			return rows;

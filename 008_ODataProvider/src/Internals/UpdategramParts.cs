@@ -306,7 +306,7 @@ namespace ODataProvider
 
 		public virtual string GetVariable(string name)
 		{
-			string value = this.input.Dk(name);
+			string value = this.input.GetValue(name);
 			return value ?? this.GetString(name);
 		}
 

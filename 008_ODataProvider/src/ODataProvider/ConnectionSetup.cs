@@ -21,10 +21,10 @@ namespace ODataProvider {
       }
       // stsurl and user are copied only if the request does not already hold them, so values
       // supplied with the request win over connection settings.
-      if (StringHelper.GD(properties.Dk("stsurl")) && !StringHelper.GD(conn.GetConnectionProperty("stsurl"))) {
+      if (StringHelper.GD(properties.GetValue("stsurl")) && !StringHelper.GD(conn.GetConnectionProperty("stsurl"))) {
         properties.AI("stsurl", conn.GetConnectionProperty("stsurl"));
       }
-      if (StringHelper.GD(properties.Dk("user")) && !StringHelper.GD(conn.GetConnectionProperty("user"))) {
+      if (StringHelper.GD(properties.GetValue("user")) && !StringHelper.GD(conn.GetConnectionProperty("user"))) {
         properties.AI("user", conn.GetConnectionProperty("user"));
       }
       if (!StringHelper.GD(conn.GetConnectionProperty("ssodomain"))) {
@@ -50,7 +50,7 @@ namespace ODataProvider {
       }
       // A password already in the request takes precedence; the connection password is used only
       // as a fallback.
-      if (!StringHelper.GD(properties.Dk("password"))) {
+      if (!StringHelper.GD(properties.GetValue("password"))) {
         hasPassword = true;
       } else {
         if (!StringHelper.GD(conn.GetConnectionProperty("password"))) {
@@ -318,7 +318,7 @@ namespace ODataProvider {
             string item2 = enumerator2.Current;
             // metadataRow is whatever HandleResult stored last. If the query returned no row, it
             // is whatever was stored before, and may be null.
-            values.O(item2, this.metadataRow.Dk(item2));
+            values.O(item2, this.metadataRow.GetValue(item2));
           }
         }
         result = values;
@@ -354,22 +354,22 @@ namespace ODataProvider {
         operation = "update";
         // continueonerror is taken from the handler's request, so the handler must be the
         // operation type matching operationName, or the cast throws.
-        if (!StringHelper.GD(((ListUpdateOperation)handler).RequestData.Dk("continueonerror"))) {
-          this.RequestData.AI("continueonerror", ((ListUpdateOperation)handler).RequestData.Dk("continueonerror"));
+        if (!StringHelper.GD(((ListUpdateOperation)handler).RequestData.GetValue("continueonerror"))) {
+          this.RequestData.AI("continueonerror", ((ListUpdateOperation)handler).RequestData.GetValue("continueonerror"));
         }
         sqlQueryStatement = this.Query.GetUpdate().GetSelect();
       } else {
         if (operationName.Equals("spsDelete")) {
           operation = "delete";
-          if (!StringHelper.GD(((DeleteListItemOperation)handler).RequestData.Dk("continueonerror"))) {
-            this.RequestData.AI("continueonerror", ((DeleteListItemOperation)handler).RequestData.Dk("continueonerror"));
+          if (!StringHelper.GD(((DeleteListItemOperation)handler).RequestData.GetValue("continueonerror"))) {
+            this.RequestData.AI("continueonerror", ((DeleteListItemOperation)handler).RequestData.GetValue("continueonerror"));
           }
           sqlQueryStatement = this.Query.GetDelete().GetSelect();
         } else {
           if (operationName.Equals("spsInsert")) {
             operation = "insert";
-            if (!StringHelper.GD(((InsertListItemOperation)handler).RequestData.Dk("continueonerror"))) {
-              this.RequestData.AI("continueonerror", ((InsertListItemOperation)handler).RequestData.Dk("continueonerror"));
+            if (!StringHelper.GD(((InsertListItemOperation)handler).RequestData.GetValue("continueonerror"))) {
+              this.RequestData.AI("continueonerror", ((InsertListItemOperation)handler).RequestData.GetValue("continueonerror"));
             }
             sqlQueryStatement = this.Query.GetInsert().GetSelect();
           }
@@ -426,7 +426,7 @@ namespace ODataProvider {
             string fieldKey = mapping.InternalName.ToLower();
             // With display names on, the row value is read by its own column name; otherwise by
             // the internal name.
-            this.RequestData.SetValueAt(fieldKey, row.Dk(useDisplayNames ? columnName : mapping.InternalName), i);
+            this.RequestData.SetValueAt(fieldKey, row.GetValue(useDisplayNames ? columnName : mapping.InternalName), i);
           }
         }
         this.PendingErrors.Clear();
@@ -493,8 +493,8 @@ namespace ODataProvider {
       NameValueStore resultColumns = null;
       for (int i = 0; i < results.G(); i++) {
         BuilderState result = results.Cy(i);
-        string methodId = result.Dk("methodid");
-        string errorCodeText = result.Dk("errorcode");
+        string methodId = result.GetValue("methodid");
+        string errorCodeText = result.GetValue("errorcode");
         // Success means the literal code 0x00000000; any other text, including an empty one,
         // counts as failure.
         bool success = errorCodeText.Equals("0x00000000");
@@ -503,7 +503,7 @@ namespace ODataProvider {
           errorCodeText = TextHelper.Substring(errorCodeText, 2);
         }
         int errorCode = (int)ByteEncoding.XK(errorCodeText);
-        string errorText = result.Dk("errortext");
+        string errorText = result.GetValue("errortext");
         string errorDescription = errorText;
         // The method ID has the form "<id>,<command>", and the part before the first comma is the
         // item ID. For example, "5,Update" yields "5". With no comma, IndexOf returns -1.
@@ -654,7 +654,7 @@ namespace ODataProvider {
           int num = items.G();
           string[] array2 = new string[num];
           for (int i = 0; i < num; i++) {
-            array2[i] = items.Cy(i).Dk("_");
+            array2[i] = items.Cy(i).GetValue("_");
           }
           array = array2;
         }
@@ -831,10 +831,10 @@ namespace ODataProvider {
     /// </summary>
     public void AddColumn(BuilderState row) {
       SchemaGenerator.SchemaColumn column = new SchemaGenerator.SchemaColumn();
-      column.Type = row.Dk("type");
-      column.Name = row.Dk("name");
-      column.DisplayName = row.Dk("displayname");
-      column.IsRequired = StringHelper.ToBool(row.Dk("isrequired"), false);
+      column.Type = row.GetValue("type");
+      column.Name = row.GetValue("name");
+      column.DisplayName = row.GetValue("displayname");
+      column.IsRequired = StringHelper.ToBool(row.GetValue("isrequired"), false);
       column.Description = "An automatically generated column representing the " + column.DisplayName + " field in SharePoint.";
       this.columns.Add(column);
     }

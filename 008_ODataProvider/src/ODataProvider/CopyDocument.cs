@@ -94,9 +94,9 @@ namespace ODataProvider
                         // is additionally exposed as FileRef.
                         if (StringHelper.EqualsIgnoreCase("document_name", key))
                         {
-                            args.SetProperty("FileRef", parser.Dk(key));
+                            args.SetProperty("FileRef", parser.GetValue(key));
                         }
-                        args.SetProperty(key, parser.Dk(key));
+                        args.SetProperty(key, parser.GetValue(key));
 
                     }
                     //Get the ID value.

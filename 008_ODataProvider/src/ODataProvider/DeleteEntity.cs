@@ -115,7 +115,7 @@ namespace ODataProvider {
                         // Each part's URL is the row's key predicate, which is why column metadata
                         // is passed here instead of null.
                         string keyUrl = this.BuildKeyPredicate(columns, table, this.GetODataVersionNumber(), false, row, "");
-                        string etag = row.Dk("etag");
+                        string etag = row.GetValue("etag");
                         body.vQ("--changeset_" + changesetId + "\r\n");
                         body.vQ("Content-Type: application/http\r\nContent-Transfer-Encoding: binary\r\n\r\n");
                         // Content-ID counts from 1 in row order; results are later matched to rows
@@ -147,7 +147,7 @@ namespace ODataProvider {
                             while (keyEnumerator.Dn()) {
                                 string internalName = (string)keyEnumerator.DS();
                                 string columnName = (string)keyColumns.r(internalName);
-                                keyValues.s(internalName, row.Dk(columnName));
+                                keyValues.s(internalName, row.GetValue(columnName));
                             }
 
                             keyValuesList.Add(keyValues);
@@ -204,7 +204,7 @@ namespace ODataProvider {
                     NameValueStore values = (NameValueStore)keyValuesList.vJ(resultIndex);
                     BuilderState row = results[resultIndex];
                     BuilderState resultRow = this.Context.CreateItem();
-                    string errorMessage = row.Dk("error_message");
+                    string errorMessage = row.GetValue("error_message");
                     resultRow.AI("ErrorMessage", errorMessage);
                     // A row counts as successful only when its response carries no error message.
                     resultRow.AI("Success", StringHelper.GD(errorMessage) ? "True" : "False");

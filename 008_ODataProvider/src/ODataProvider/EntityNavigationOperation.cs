@@ -14,7 +14,7 @@ internal class EntityNavigationOperation : ODataRequestBuilder, ConnectionComman
     string keyType = "";
     string tableUrl;
     if(StringHelper.GD(ServiceUrl)) {
-      ServiceUrl = RequestData.Dk("url");
+      ServiceUrl = RequestData.GetValue("url");
     }
 
     tableUrl = BuildTableUrl(ServiceUrl, fromTable, args, IncludeMetadata);

@@ -19,12 +19,12 @@ namespace ODataProvider
             BuilderState settings = args.CreateItem();
             settings.DR(args.GetVariables());
             OAuthSettingsCopier.CopySettings(args, settings);
-            if (StringHelper.GD(settings.Dk("granttype")))
+            if (StringHelper.GD(settings.GetValue("granttype")))
             {
                 settings.AI("granttype", "CODE");
             }
             OAuthFlow.LoadOAuthSettings(settings);
-            if (StringHelper.GD(settings.Dk("OAuthAccessTokenUrl")))
+            if (StringHelper.GD(settings.GetValue("OAuthAccessTokenUrl")))
             {
                throw new CompileException("OAuthOps", "The attribute OAuthAccessTokenUrl is required by GetAccessToken.");
             }

@@ -19,12 +19,12 @@ namespace ODataProvider
             settings.DR(args.GetVariables());
             OAuthSettingsCopier.CopySettings(args, settings);
             OAuthFlow.LoadOAuthSettings(settings);
-            if (StringHelper.GD(settings.Dk("OAuthAuthorizationUrl")))
+            if (StringHelper.GD(settings.GetValue("OAuthAuthorizationUrl")))
             {
                 throw new CompileException("OAuthOps", "The attribute OAuthAuthorizationUrl is required by GetUserAuthorizationURL.");
             }
             
-           if (StringHelper.GD(settings.Dk("OAuthClientId")) && StringHelper.GD(settings.Dk("client_id")))
+           if (StringHelper.GD(settings.GetValue("OAuthClientId")) && StringHelper.GD(settings.GetValue("client_id")))
             {
                 throw new CompileException("OAuthOps", "The attribute OAuthClientId is required by GetUserAuthorizationURL.");
             }
@@ -57,7 +57,7 @@ namespace ODataProvider
             {
                 args.SetProperty("OAuthTokenSecret", oauth.GetTokenSecret());
             }
-            if (settings.Dk("OAuthVersion").Equals("1.0"))
+            if (settings.GetValue("OAuthVersion").Equals("1.0"))
             {
                 KeyEnumerator keySet = oauth.GetParameters().i();
                 while (keySet.Dn())

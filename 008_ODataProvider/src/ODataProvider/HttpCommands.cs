@@ -13,7 +13,7 @@ internal class HttpRequestHelper {
 		string cookie="";
 		OnlineSignIn request=new OnlineSignIn();
 		ConfigureProxy(request,settings);
-		string logFile=settings.Dk("logfile");
+		string logFile=settings.GetValue("logfile");
 		ValueList<string> sensitiveParams=null;
 		if(url.LastIndexOf('/')>9)
 		{
@@ -38,7 +38,7 @@ internal class HttpRequestHelper {
 		if(!StringHelper.GD(logFile))
 		{
 		sensitiveParams=null;
-		string sensitive=settings.Dk("sensitiveurlparams");
+		string sensitive=settings.GetValue("sensitiveurlparams");
 		if(!StringHelper.GD(sensitive))
 		{
 		sensitiveParams=new ValueList<string>();
@@ -57,24 +57,24 @@ internal class HttpRequestHelper {
 	}
 	internal static void ConfigureProxy(OnlineSignIn request,BuilderState settings)
 	{
-		if(!StringHelper.GD(settings.Dk("proxy_server")))
+		if(!StringHelper.GD(settings.GetValue("proxy_server")))
 		{
-		request.m(settings.Dk("proxy_server"));
-		if(!StringHelper.GD(settings.Dk("proxy_port")))
+		request.m(settings.GetValue("proxy_server"));
+		if(!StringHelper.GD(settings.GetValue("proxy_port")))
 		{
-		request.W(StringHelper.ToInt(settings.Dk("proxy_port"),80));
+		request.W(StringHelper.ToInt(settings.GetValue("proxy_port"),80));
 		}
-		if(!StringHelper.GD(settings.Dk("proxy_user")))
+		if(!StringHelper.GD(settings.GetValue("proxy_user")))
 		{
-		request.qq(settings.Dk("proxy_user"));
+		request.qq(settings.GetValue("proxy_user"));
 		}
-		if(!StringHelper.GD(settings.Dk("proxy_password")))
+		if(!StringHelper.GD(settings.GetValue("proxy_password")))
 		{
-		request.r(settings.Dk("proxy_password"));
+		request.r(settings.GetValue("proxy_password"));
 		}
-		if(!StringHelper.GD(settings.Dk("proxy_authscheme")))
+		if(!StringHelper.GD(settings.GetValue("proxy_authscheme")))
 		{
-		string authScheme=settings.Dk("proxy_authscheme").ToLower();
+		string authScheme=settings.GetValue("proxy_authscheme").ToLower();
 		if(authScheme.Equals("basic"))
 		{
 		request.N(0);
@@ -108,9 +108,9 @@ internal class HttpRequestHelper {
 		}
 		}
 		}
-		if(!StringHelper.GD(settings.Dk("proxy_ssltype")))
+		if(!StringHelper.GD(settings.GetValue("proxy_ssltype")))
 		{
-		string sslType=settings.Dk("proxy_ssltype").ToLower();
+		string sslType=settings.GetValue("proxy_ssltype").ToLower();
 		if(sslType.Equals("always"))
 		{
 		request.qg(1);
@@ -140,30 +140,30 @@ internal class HttpRequestHelper {
 		}
 		else
 		{
-		if(!StringHelper.GD(settings.Dk("proxy_auto"))&&StringHelper.ToBool(settings.Dk("proxy_auto"),true))
+		if(!StringHelper.GD(settings.GetValue("proxy_auto"))&&StringHelper.ToBool(settings.GetValue("proxy_auto"),true))
 		{
 		request.qd("RaiseProxyReadErrors=false");
 		request.a(true);
 		}
 		}
-		if(!StringHelper.GD(settings.Dk("firewall_server")))
+		if(!StringHelper.GD(settings.GetValue("firewall_server")))
 		{
-		request.qd("FirewallHost="+settings.Dk("firewall_server"));
-		if(!StringHelper.GD(settings.Dk("firewall_port")))
+		request.qd("FirewallHost="+settings.GetValue("firewall_server"));
+		if(!StringHelper.GD(settings.GetValue("firewall_port")))
 		{
-		request.qd("FirewallPort="+settings.Dk("firewall_port"));
+		request.qd("FirewallPort="+settings.GetValue("firewall_port"));
 		}
-		if(!StringHelper.GD(settings.Dk("firewall_user")))
+		if(!StringHelper.GD(settings.GetValue("firewall_user")))
 		{
-		request.qd("FirewallUser="+settings.Dk("firewall_user"));
+		request.qd("FirewallUser="+settings.GetValue("firewall_user"));
 		}
-		if(!StringHelper.GD(settings.Dk("firewall_password")))
+		if(!StringHelper.GD(settings.GetValue("firewall_password")))
 		{
-		request.qd("FirewallPassword="+settings.Dk("firewall_password"));
+		request.qd("FirewallPassword="+settings.GetValue("firewall_password"));
 		}
-		if(!StringHelper.GD(settings.Dk("firewall_type")))
+		if(!StringHelper.GD(settings.GetValue("firewall_type")))
 		{
-		string firewallType=settings.Dk("firewall_type").ToLower();
+		string firewallType=settings.GetValue("firewall_type").ToLower();
 		if(firewallType.Equals("none"))
 		{
 		request.qd(System.String.Concat("FirewallType=",0));
@@ -191,12 +191,12 @@ internal class HttpRequestHelper {
 		}
 		}
 		}
-		string sslCert=settings.Dk("sslcert");
+		string sslCert=settings.GetValue("sslcert");
 		if(!StringHelper.GD(sslCert))
 		{
 		if(!sslCert.Equals("*"))
 		{
-		request.qk(settings.Dk("sslcert"));
+		request.qk(settings.GetValue("sslcert"));
 		}
 		else
 		{

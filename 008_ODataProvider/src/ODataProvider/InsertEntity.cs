@@ -34,7 +34,7 @@ namespace ODataProvider {
             string tableName = table.GetTableName();
             // A "batch_tablehref" value in the request data is used in preference to the table's
             // own href as the POST target.
-            string tableHref = StringHelper.IfEmpty(this.RequestData.Dk("batch_tablehref"), table.GetExtraInfo("other:TableHref"));
+            string tableHref = StringHelper.IfEmpty(this.RequestData.GetValue("batch_tablehref"), table.GetExtraInfo("other:TableHref"));
             string host = TextHelper.Substring(tableHref, tableHref.IndexOf("://") + 3);
             flag = host.IndexOf("/") > -1;
             if (flag) {
@@ -136,7 +136,7 @@ namespace ODataProvider {
             while (resultIndex < results.Length) {
                 BuilderState result = results[resultIndex];
                 BuilderState resultRow = this.Context.CreateItem();
-                string errorMessage = result.Dk("error_message");
+                string errorMessage = result.GetValue("error_message");
                 resultRow.AI("ErrorMessage", errorMessage);
                 resultRow.AI("Success", StringHelper.GD(errorMessage) ? "True" : "False");
 
@@ -144,7 +144,7 @@ namespace ODataProvider {
                 while (index < resultFields.Length) {
                     flag = StringHelper.GD(resultFields[index]);
                     if (!flag) {
-                        resultRow.AI(resultColumns[index].GetColumnName(), result.Dk(resultFields[index]));
+                        resultRow.AI(resultColumns[index].GetColumnName(), result.GetValue(resultFields[index]));
                     }
 
                     index++;

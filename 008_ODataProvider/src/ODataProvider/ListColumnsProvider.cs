@@ -37,7 +37,7 @@ namespace ODataProvider
             {
                 throw ErrorMessages.CreateError("SharePoint Exception", ErrorFormatter.GetMessage(k), new object[0]);
             }
-            v = !StringHelper.GD(RequestData.Dk("list"));
+            v = !StringHelper.GD(RequestData.GetValue("list"));
             if (!v)
             {
                 RequestData.AI("list", e);
@@ -49,7 +49,7 @@ namespace ODataProvider
             {
                 RequestData.AI("list", d);
                 ((BusItemCaller)(object)c).CallWithCallback(new ListFieldsActivity(), RequestData, this);
-                l = RequestData.Dk("edition");
+                l = RequestData.GetValue("edition");
                 p = l.Equals("sharepointonline") || l.Equals("online");
                 v = !p;
                 if (!v)
@@ -123,12 +123,12 @@ namespace ODataProvider
             for (int ac = 0; ac < PendingErrors.F(); ac++)
             {
                 ad = (BuilderState)PendingErrors.vS(ac);
-                ae = StringHelper.ToBool(ad.Dk("iskey"), false);
-                af = StringHelper.ToBool(ad.Dk("hidden"), false);
-                ag = StringHelper.ToBool(ad.Dk("frombasetype"), false);
-                ah = StringHelper.ToInt(ad.Dk("columnsize"), 0);
-                aj = ad.Dk("displayname");
-                ak = ad.Dk("name");
+                ae = StringHelper.ToBool(ad.GetValue("iskey"), false);
+                af = StringHelper.ToBool(ad.GetValue("hidden"), false);
+                ag = StringHelper.ToBool(ad.GetValue("frombasetype"), false);
+                ah = StringHelper.ToInt(ad.GetValue("columnsize"), 0);
+                aj = ad.GetValue("displayname");
+                ak = ad.GetValue("name");
                 av = StringHelper.GD(aj) ? false : r;
                 if (!av)
                 {
@@ -160,14 +160,14 @@ namespace ODataProvider
                     {
                         aj = StringHelper.bf(aj);
                     }
-                    al = ad.Dk("type").ToLower();
+                    al = ad.GetValue("type").ToLower();
                     am = Context.CreateItem();
                     av = al.Equals("user") || al.Equals("lookup") ? p : true;
                     if (av)
                     {
                         am.AI("hidden", StringHelper.FormatBool(af));
                         am.AI("other:frombasetype", StringHelper.FormatBool(ag));
-                        am.AI("other:datasourcedatatype", ad.Dk("type"));
+                        am.AI("other:datasourcedatatype", ad.GetValue("type"));
                         am.AI("other:displayname", aj);
                         av = d.Equals("DocumentLibrary") && aj.ToLower().Equals("fileref");
                         if (!av)
@@ -178,10 +178,10 @@ namespace ODataProvider
                         {
                             am.AI("iskey", "true");
                         }
-                        am.AI("isreadonly", StringHelper.FormatBool(StringHelper.ToBool(ad.Dk("readonly"), false)));
+                        am.AI("isreadonly", StringHelper.FormatBool(StringHelper.ToBool(ad.GetValue("readonly"), false)));
                         am.AI("internalcolumnname", ak);
                         am.AI("columnname", aj);
-                        am.AI("description", aj + " of type " + ad.Dk("type"));
+                        am.AI("description", aj + " of type " + ad.GetValue("type"));
                         av = !al.StartsWith("calculated") || ab.Equals("calculated");
                         if (!av)
                         {
@@ -271,7 +271,7 @@ namespace ODataProvider
                         {
                             ao = new ValueList<BuilderState>();
                             ao.Add(am);
-                            i.O(am.Dk("other:displayname"), ao);
+                            i.O(am.GetValue("other:displayname"), ao);
                         }
                     }
                     av = x && (al.Equals("lookupmulti") && v || al.Equals("lookup") || al.Equals("user") || al.Equals("taxonomyfieldtype"));
@@ -281,11 +281,11 @@ namespace ODataProvider
                         aj += "_ID";
                         am.AI("hidden", StringHelper.FormatBool(af));
                         am.AI("other:frombasetype", StringHelper.FormatBool(ag));
-                        am.AI("other:datasourcedatatype", ad.Dk("type") + "_id");
+                        am.AI("other:datasourcedatatype", ad.GetValue("type") + "_id");
                         am.AI("other:displayname", aj);
-                        am.AI("Filterable", ad.Dk("filterable"));
+                        am.AI("Filterable", ad.GetValue("filterable"));
                         am.AI("iskey", StringHelper.FormatBool(ae));
-                        am.AI("isreadonly", StringHelper.FormatBool(StringHelper.ToBool(ad.Dk("readonly"), false)));
+                        am.AI("isreadonly", StringHelper.FormatBool(StringHelper.ToBool(ad.GetValue("readonly"), false)));
                         am.AI("internalcolumnname", ak);
                         am.AI("columnname", aj);
                         am.AI("description", "The id value of " + ak + ".");
@@ -302,7 +302,7 @@ namespace ODataProvider
                         {
                             ao = new ValueList<BuilderState>();
                             ao.Add(am);
-                            i.O(am.Dk("other:displayname"), ao);
+                            i.O(am.GetValue("other:displayname"), ao);
                         }
                     }
                 }
@@ -318,11 +318,11 @@ namespace ODataProvider
                     for (int @as = 0; @as < ar.G(); @as++)
                     {
                         am = ar.Cy(@as);
-                        at = am.Dk("other:displayname");
-                        av = !aa || !r || !StringHelper.ToBool(am.Dk("other:frombasetype"), false);
+                        at = am.GetValue("other:displayname");
+                        av = !aa || !r || !StringHelper.ToBool(am.GetValue("other:frombasetype"), false);
                         if (!av)
                         {
-                            at = at + "_" + am.Dk("internalcolumnname");
+                            at = at + "_" + am.GetValue("internalcolumnname");
                         }
                         else
                         {
@@ -396,7 +396,7 @@ namespace ODataProvider
 
         public void AddColumnDefinition(BuilderState c)
         {
-            bool d = !StringHelper.ToBool(c.Dk("iskey"), false);
+            bool d = !StringHelper.ToBool(c.GetValue("iskey"), false);
             if (!d)
             {
                 PendingErrors.l(c, 0);

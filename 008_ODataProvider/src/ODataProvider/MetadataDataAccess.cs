@@ -325,7 +325,7 @@ namespace ODataProvider {
 				for (int i = 0; i < propertyTable.e(); i++)
 				{
 					BuilderState propertyRow = propertyTable.h(i);
-					string propertyName = StringHelper.ToLowerCase(propertyRow.Dk("PropertyName"));
+					string propertyName = StringHelper.ToLowerCase(propertyRow.GetValue("PropertyName"));
 					// RTK, OAuthClientId and OAuthClientSecret are skipped, so their Value column
 					// is never filled from the live connection.
 					if (StringHelper.e(propertyName, "RTK") || StringHelper.e(propertyName, "OAuthClientId") || StringHelper.e(propertyName, "OAuthClientSecret")) { continue; }
@@ -583,17 +583,17 @@ namespace ODataProvider {
 						{
 							BuilderState result = enumerator.Current;
 							BuilderState row = SessionFactory.CreateSession();
-							row.AI("Id", result.Dk((StringHelper.GD(lastRowID)) ? "Id" : lastRowID));
+							row.AI("Id", result.GetValue((StringHelper.GD(lastRowID)) ? "Id" : lastRowID));
 							row.AI("Batch", batch);
 							row.AI("Operation", operation);
 							// A row that is not marked successful gets a message only when it has
 							// error text. The text is prefixed with the status code and a colon
 							// when a code exists, for example "404:Not found". The literal FAILED
 							// is used only when a message exists but the code is empty.
-							if (!StringHelper.ToBool(result.Dk("Success"), false))
+							if (!StringHelper.ToBool(result.GetValue("Success"), false))
 							{
-								string errorMessage = result.Dk("ErrorMessage");
-								string errorStatusCode = result.Dk("ErrorStatusCode");
+								string errorMessage = result.GetValue("ErrorMessage");
+								string errorStatusCode = result.GetValue("ErrorStatusCode");
 								if (!StringHelper.GD(errorMessage))
 								{
 									string message = (!StringHelper.GD(errorStatusCode)) ? (errorStatusCode + ":" + errorMessage) : "FAILED";
@@ -1890,7 +1890,7 @@ namespace ODataProvider {
 				while (enumerator.MoveNext())
 				{
 					BuilderState current = enumerator.Current;
-					string text = current.Dk(colName);
+					string text = current.GetValue(colName);
 					if (text != null)
 					{
 						bool matches = false;

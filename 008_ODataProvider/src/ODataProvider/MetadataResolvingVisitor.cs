@@ -53,7 +53,7 @@ namespace ODataProvider
                     flag = !(text == null);
                     if (!flag)
                     {
-                        text = metaRows.Cy(0).Dk("TableName");
+                        text = metaRows.Cy(0).GetValue("TableName");
                         continue;
                     }
                     break;
@@ -75,7 +75,7 @@ namespace ODataProvider
                     // BaseColumnName from the matching schema row is preferred, and the built
                     // column name is the fallback; this assumes the builder returns one column per
                     // row, in order.
-                    string text2 = metaRows.Cy(i).Dk("BaseColumnName");
+                    string text2 = metaRows.Cy(i).GetValue("BaseColumnName");
                     flag = !(text2 == null);
                     if (!flag)
                     {

@@ -16,7 +16,7 @@ namespace ODataProvider {
     /// </summary>
     public void LoadNavigation(CommandArguments args) {
       if (StringHelper.GD(ServiceUrl)) {
-        ServiceUrl = RequestData.Dk("url");
+        ServiceUrl = RequestData.GetValue("url");
       }
 
       this.navigationAsViews = Connection.GetBoolProperty("NavigationPropertiesAsViews", this.navigationAsViews);

@@ -65,7 +65,7 @@ namespace ODataProvider{
 			bool useSharePointOnline = false;
 			bool useSapBusinessOne = false;
 			bool useSapBiPlatform = false;
-			if (!StringHelper.GD(connection.GetConnectionProperty("Url")) && StringHelper.GD(state.Dk("url"))) {
+			if (!StringHelper.GD(connection.GetConnectionProperty("Url")) && StringHelper.GD(state.GetValue("url"))) {
 				url = connection.GetConnectionProperty("Url");
 				state.AI("url", url);
 				state.AI("baseurl", url);
@@ -247,7 +247,7 @@ namespace ODataProvider{
 				String authType = null;
 				String content = null;
 				if (results != null && results.Length > 0) {
-					content = results[0].Dk("content");
+					content = results[0].GetValue("content");
 					if (!StringHelper.GD(content) && content.IndexOf("<attr name=\"auth\"") > -1) {
 						authType = TextHelper.Substring(content, content.IndexOf("<attr name=\"auth\""));
 						authType = TextHelper.Substring(authType, authType.IndexOf('>') + 1, authType.IndexOf("</"));
@@ -263,7 +263,7 @@ namespace ODataProvider{
 					state.AI("postdata", postData);
 					results = args.CallForItems(new HttpPostCommand(), state);
 					if (results != null && results.Length > 0) {
-						content = results[0].Dk("content");
+						content = results[0].GetValue("content");
 						if (!StringHelper.GD(content) && content.IndexOf("<attr name=\"LogonToken\"") > -1) {
 							string token = TextHelper.Substring(content, content.IndexOf("<attr name=\"LogonToken\""));
 							token = TextHelper.Substring(token, token.IndexOf(">") + 1, token.IndexOf("</"));
@@ -306,8 +306,8 @@ namespace ODataProvider{
 					}
 					state.AI("companydb", companyDb);
 					BuilderState[] results = args.CallForItems(new SessionLoginHandler(), state);
-					if (results.Length > 0 && results[0].Dk("cookies") != null)
-						cookie = results[0].Dk("cookies");
+					if (results.Length > 0 && results[0].GetValue("cookies") != null)
+						cookie = results[0].GetValue("cookies");
 
 					if (!StringHelper.GD(cookie)) {
 						connection.SetConnectionProperty("_persist_expires", "" + GetCookieExpiryMinutes(connection));
@@ -443,7 +443,7 @@ namespace ODataProvider{
 			}
 
 			if (StringHelper.GD(ServiceUrl)) {
-				ServiceUrl = RequestData.Dk("url");
+				ServiceUrl = RequestData.GetValue("url");
 			}
 			if (StringHelper.GD(refTable)) {
 				throw new CompileException("500", "Unable to perform an association on [" + navProperty + "]. Could not identify a matching EntitySet to reference the existing entity from.");

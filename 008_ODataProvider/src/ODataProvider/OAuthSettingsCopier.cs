@@ -14,70 +14,70 @@ namespace ODataProvider
 		
 			if (connection != null)
 			{
-				settings.AI("connectionobject", connection.Dk("connectionobject"));
+				settings.AI("connectionobject", connection.GetValue("connectionobject"));
 
-				if (StringHelper.GD(settings.Dk("OAuthVersion")) && !(StringHelper.GD(connection.Dk("OAuthVersion"))))
+				if (StringHelper.GD(settings.GetValue("OAuthVersion")) && !(StringHelper.GD(connection.GetValue("OAuthVersion"))))
 				{
-					settings.AI("OAuthVersion", connection.Dk("OAuthVersion"));
+					settings.AI("OAuthVersion", connection.GetValue("OAuthVersion"));
 				}
-				else if (StringHelper.GD(settings.Dk("OAuthVersion")))
+				else if (StringHelper.GD(settings.GetValue("OAuthVersion")))
 				{
 					settings.AI("OAuthVersion", "1.0");
 				}
 
-				if (StringHelper.GD(settings.Dk("OAuthAccessToken")) && !(StringHelper.GD(connection.Dk("OAuthAccessToken"))))
+				if (StringHelper.GD(settings.GetValue("OAuthAccessToken")) && !(StringHelper.GD(connection.GetValue("OAuthAccessToken"))))
 				{
-					settings.AI("OAuthAccessToken", connection.Dk("OAuthAccessToken"));
+					settings.AI("OAuthAccessToken", connection.GetValue("OAuthAccessToken"));
 				}
 
-				if (StringHelper.GD(settings.Dk("OAuthRefreshToken")) && !(StringHelper.GD(connection.Dk("OAuthRefreshToken"))))
+				if (StringHelper.GD(settings.GetValue("OAuthRefreshToken")) && !(StringHelper.GD(connection.GetValue("OAuthRefreshToken"))))
 				{
-					settings.AI("OAuthRefreshToken", connection.Dk("OAuthRefreshToken"));
+					settings.AI("OAuthRefreshToken", connection.GetValue("OAuthRefreshToken"));
 				}
 
-				if (StringHelper.GD(settings.Dk("OAuthAccessTokenSecret")) && !(StringHelper.GD(connection.Dk("OAuthAccessTokenSecret"))))
+				if (StringHelper.GD(settings.GetValue("OAuthAccessTokenSecret")) && !(StringHelper.GD(connection.GetValue("OAuthAccessTokenSecret"))))
 				{
-					settings.AI("OAuthAccessTokenSecret", connection.Dk("OAuthAccessTokenSecret"));
+					settings.AI("OAuthAccessTokenSecret", connection.GetValue("OAuthAccessTokenSecret"));
 				}
 
-				if (StringHelper.GD(settings.Dk("OAuthClientId")) && !(StringHelper.GD(connection.Dk("OAuthClientId"))))
+				if (StringHelper.GD(settings.GetValue("OAuthClientId")) && !(StringHelper.GD(connection.GetValue("OAuthClientId"))))
 				{
-					settings.AI("OAuthClientId", connection.Dk("OAuthClientId"));
+					settings.AI("OAuthClientId", connection.GetValue("OAuthClientId"));
 				}
 
-				if (StringHelper.GD(settings.Dk("OAuthClientSecret")) && !(StringHelper.GD(connection.Dk("OAuthClientSecret"))))
+				if (StringHelper.GD(settings.GetValue("OAuthClientSecret")) && !(StringHelper.GD(connection.GetValue("OAuthClientSecret"))))
 				{
-					settings.AI("OAuthClientSecret", connection.Dk("OAuthClientSecret"));
+					settings.AI("OAuthClientSecret", connection.GetValue("OAuthClientSecret"));
 				}
 
-				if (StringHelper.GD(settings.Dk("CallbackUrl")) && !(StringHelper.GD(connection.Dk("CallbackUrl"))))
+				if (StringHelper.GD(settings.GetValue("CallbackUrl")) && !(StringHelper.GD(connection.GetValue("CallbackUrl"))))
 				{
-					settings.AI("CallbackUrl", connection.Dk("CallbackUrl"));
+					settings.AI("CallbackUrl", connection.GetValue("CallbackUrl"));
 				}
 
-				if (StringHelper.GD(settings.Dk("OAuthAuthorizationUrl")) && !(StringHelper.GD(connection.Dk("OAuthAuthorizationUrl"))))
+				if (StringHelper.GD(settings.GetValue("OAuthAuthorizationUrl")) && !(StringHelper.GD(connection.GetValue("OAuthAuthorizationUrl"))))
 				{
-					settings.AI("OAuthAuthorizationUrl", connection.Dk("OAuthAuthorizationUrl"));
+					settings.AI("OAuthAuthorizationUrl", connection.GetValue("OAuthAuthorizationUrl"));
 				}
 
-				if (StringHelper.GD(settings.Dk("OAuthAccessTokenUrl")) && !(StringHelper.GD(connection.Dk("OAuthAccessTokenUrl"))))
+				if (StringHelper.GD(settings.GetValue("OAuthAccessTokenUrl")) && !(StringHelper.GD(connection.GetValue("OAuthAccessTokenUrl"))))
 				{
-					settings.AI("OAuthAccessTokenUrl", connection.Dk("OAuthAccessTokenUrl"));
+					settings.AI("OAuthAccessTokenUrl", connection.GetValue("OAuthAccessTokenUrl"));
 				}
 
-				if (StringHelper.GD(settings.Dk("OAuthRefreshTokenUrl")) && !(StringHelper.GD(connection.Dk("OAuthRefreshTokenUrl"))))
+				if (StringHelper.GD(settings.GetValue("OAuthRefreshTokenUrl")) && !(StringHelper.GD(connection.GetValue("OAuthRefreshTokenUrl"))))
 				{
-					settings.AI("OAuthRefreshTokenUrl", connection.Dk("OAuthRefreshTokenUrl"));
+					settings.AI("OAuthRefreshTokenUrl", connection.GetValue("OAuthRefreshTokenUrl"));
 				}
 
-				if (StringHelper.GD(settings.Dk("OAuthRequestTokenUrl")) && !(StringHelper.GD(connection.Dk("OAuthRequestTokenUrl"))))
+				if (StringHelper.GD(settings.GetValue("OAuthRequestTokenUrl")) && !(StringHelper.GD(connection.GetValue("OAuthRequestTokenUrl"))))
 				{
-					settings.AI("OAuthRequestTokenUrl", connection.Dk("OAuthRequestTokenUrl"));
+					settings.AI("OAuthRequestTokenUrl", connection.GetValue("OAuthRequestTokenUrl"));
 				}
 
-				if (!(StringHelper.GD(connection.Dk("OAuthParams"))))
+				if (!(StringHelper.GD(connection.GetValue("OAuthParams"))))
 				{
-					string[] pairs = StringHelper.sZ(connection.Dk("OAuthParams"), ",");
+					string[] pairs = StringHelper.sZ(connection.GetValue("OAuthParams"), ",");
 					int index = 0;
 
 					while (index < pairs.Length)
@@ -90,7 +90,7 @@ namespace ODataProvider
 						string pair = pairs[index];
 						string name = TextHelper.Substring(pair, 0, pairs[index].IndexOf("="));
 						string value = TextHelper.Substring(pair, pairs[index].IndexOf("=") + 1, pairs[index].Length);
-						if (StringHelper.GD(settings.Dk("OAuthParam:" + name)))
+						if (StringHelper.GD(settings.GetValue("OAuthParam:" + name)))
 						{
 							settings.AI("OAuthParam:" + name, value);
 						}
@@ -99,29 +99,29 @@ namespace ODataProvider
 					}
 				}
 
-				string grantType = settings.Dk("GrantType");
-				if (StringHelper.GD(grantType) && !(StringHelper.GD(connection.Dk("OAuthGrantType"))))
+				string grantType = settings.GetValue("GrantType");
+				if (StringHelper.GD(grantType) && !(StringHelper.GD(connection.GetValue("OAuthGrantType"))))
 				{
-					grantType = connection.Dk("OAuthGrantType").ToUpper();
+					grantType = connection.GetValue("OAuthGrantType").ToUpper();
 					settings.AI("GrantType", grantType);
 				}
 
 				if (!(StringHelper.GD(grantType)) && TextHelper.EqualsIgnoreCase(grantType, "PASSWORD"))
 				{
-					if (StringHelper.GD(settings.Dk("user")) && !(StringHelper.GD(connection.Dk("User"))))
+					if (StringHelper.GD(settings.GetValue("user")) && !(StringHelper.GD(connection.GetValue("User"))))
 					{
-						settings.AI("user", connection.Dk("User"));
+						settings.AI("user", connection.GetValue("User"));
 					}
 
-					if (StringHelper.GD(settings.Dk("password")) && !(StringHelper.GD(connection.Dk("Password"))))
+					if (StringHelper.GD(settings.GetValue("password")) && !(StringHelper.GD(connection.GetValue("Password"))))
 					{
-						settings.AI("password", connection.Dk("Password"));
+						settings.AI("password", connection.GetValue("Password"));
 					}
 				}
 
-				if (StringHelper.GD(settings.Dk("otheroptions")) && !(StringHelper.GD(connection.Dk("OAuthOptions"))))
+				if (StringHelper.GD(settings.GetValue("otheroptions")) && !(StringHelper.GD(connection.GetValue("OAuthOptions"))))
 				{
-					settings.AI("otheroptions", connection.Dk("OAuthOptions"));
+					settings.AI("otheroptions", connection.GetValue("OAuthOptions"));
 				}
 
 				StringHelper.ew(settings, connection);

@@ -23,7 +23,7 @@ namespace ODataProvider {
       RequestData.AI("allowresourceurl", allowResourceUrl.ToString());
       useSimpleNames = Connection.GetBoolProperty("UseSimpleNames", false);
 
-      entityBaseUrl = RequestData.Dk("url");
+      entityBaseUrl = RequestData.GetValue("url");
       if (!StringHelper.GD(entityBaseUrl) && !entityBaseUrl.EndsWith("/")) {
         entityBaseUrl += "/";
       }
@@ -54,13 +54,13 @@ namespace ODataProvider {
     public virtual void RegisterEntity(BuilderState row) {
       string dataFormat = Connection.GetConnectionProperty("DataFormat");
       // Only the first row with a content type sets it, and only when DataFormat is empty or AUTO.
-      if (StringHelper.GD(contentType) && !StringHelper.GD(row.Dk("contenttype")) && (StringHelper.GD(dataFormat) || StringHelper.EqualsIgnoreCase(dataFormat, "AUTO"))) {
-        contentType = row.Dk("contenttype");
+      if (StringHelper.GD(contentType) && !StringHelper.GD(row.GetValue("contenttype")) && (StringHelper.GD(dataFormat) || StringHelper.EqualsIgnoreCase(dataFormat, "AUTO"))) {
+        contentType = row.GetValue("contenttype");
       }
 
-      string kind = row.Dk("kind");
-      string name = row.Dk("name");
-      string title = row.Dk("title");
+      string kind = row.GetValue("kind");
+      string name = row.GetValue("name");
+      string title = row.GetValue("title");
       if (StringHelper.GD(title)) {
         title = name;
       }
@@ -75,17 +75,17 @@ namespace ODataProvider {
         }
         Context.SetProperty("other:TableRealName", name);
 
-        string href = row.Dk("href");
+        string href = row.GetValue("href");
         // When the row has no href, it is built from the base URL, which ends in a slash whenever
         // it is not empty.
         if (StringHelper.GD(href)) {
           href = entityBaseUrl + StringHelper.UrlEncode(name);
         }
         Context.SetProperty("other:TableHref", href);
-        Context.SetProperty("other:TableKind", row.Dk("kind"));
+        Context.SetProperty("other:TableKind", row.GetValue("kind"));
         Context.SetProperty("other:ContentType", contentType);
 
-        if (allowResourceUrl && !StringHelper.GD(row.Dk("href")) && Connection.GetConnectionProperty("Url").Contains(row.Dk("href"))) {
+        if (allowResourceUrl && !StringHelper.GD(row.GetValue("href")) && Connection.GetConnectionProperty("Url").Contains(row.GetValue("href"))) {
           Context.SetProperty("other:IsResourceURL", "true");
           Context.SetProperty("Description", "The ResourceUrl table.");
         } else {
@@ -98,11 +98,11 @@ namespace ODataProvider {
 
       // Service URL and table feed data are stored on the connection from every row, whether or
       // not the row became a table.
-      if (!StringHelper.GD(row.Dk("_odataserviceurl"))) {
-        Connection.SetConnectionProperty("_odataserviceurl", row.Dk("odata:_odataserviceurl"));
+      if (!StringHelper.GD(row.GetValue("_odataserviceurl"))) {
+        Connection.SetConnectionProperty("_odataserviceurl", row.GetValue("odata:_odataserviceurl"));
       }
-      if (!StringHelper.GD(row.Dk("_odatatablefeeddata"))) {
-        Connection.SetConnectionProperty("_odatatablefeeddata", row.Dk("odata:_odatatablefeeddata"));
+      if (!StringHelper.GD(row.GetValue("_odatatablefeeddata"))) {
+        Connection.SetConnectionProperty("_odatatablefeeddata", row.GetValue("odata:_odatatablefeeddata"));
       }
 
       ODataRequestBuilder.ReadSessionHeaders(UseCsrfToken, Connection, row);

@@ -52,7 +52,7 @@ namespace ODataProvider {
       }
 
       if ( StringHelper.GD( ServiceUrl ) ) {
-        ServiceUrl = RequestData.Dk( "url" );
+        ServiceUrl = RequestData.GetValue( "url" );
       }
 
       SupportsFormulas = Connection.GetBoolProperty( "SupportsFormulas", SupportsFormulas );
@@ -169,7 +169,7 @@ namespace ODataProvider {
       bool singlePage = false;
       // The expand URL replaces the search URL only when there is no $apply clause, filtering is
       // on, an expand clause exists and no table href base overrides the URL.
-      bool useExpandUrl = StringHelper.GD( computeClause ) && ApplyFilter && !StringHelper.GD( expandClause ) && StringHelper.GD( TableHrefBase ) && ( "search".Equals( RequestData.Dk( "urltype" ) ) );
+      bool useExpandUrl = StringHelper.GD( computeClause ) && ApplyFilter && !StringHelper.GD( expandClause ) && StringHelper.GD( TableHrefBase ) && ( "search".Equals( RequestData.GetValue( "urltype" ) ) );
 
       // With client-side paging, each page asks for PageSize rows (default 1000) starting at
       // SkipCount, which begins at zero.
@@ -277,7 +277,7 @@ namespace ODataProvider {
 
       // Query options are built only when no direct URL has been set, since a direct URL already
       // carries its own options.
-      if ( StringHelper.GD( RequestData.Dk( "directurl" ) ) ) {
+      if ( StringHelper.GD( RequestData.GetValue( "directurl" ) ) ) {
         string selectList = Options.GetComputeClause();
         if ( rowLimit > 0 ) {
           if ( ApplyTop ) {
@@ -361,7 +361,7 @@ namespace ODataProvider {
         string tableHref = table.GetExtraInfo( "other:TableHref" );
 
         if ( isNavigation ) {
-          if ( StringHelper.GD( RequestData.Dk( "apply" ) ) ) {
+          if ( StringHelper.GD( RequestData.GetValue( "apply" ) ) ) {
             if ( StringHelper.EqualsIgnoreCase( table.GetExtraInfo( "other:TableKind" ), "navigation_set" ) ) {
               RequestData.AI( "kind", "EntitySet" );
             } else {
@@ -373,7 +373,7 @@ namespace ODataProvider {
             if ( !parentIsSingle ) {
               if ( !resolvedFromParent ) {
                 RequestData.AI( "expand", Options.GetResourcePath() );
-                if ( !urlResolved || RequestData.Dk( "url" ).Contains( "$expand=" ) ) {
+                if ( !urlResolved || RequestData.GetValue( "url" ).Contains( "$expand=" ) ) {
                   this.PushedNavigationName = TextHelper.Substring( tableHref, tableHref.LastIndexOf( '/' ) + 1 );
                   RequestData.AI( "pushonnavigation", this.PushedNavigationName );
                 }
@@ -405,7 +405,7 @@ namespace ODataProvider {
         }
 
         if ( !resolvedFromParent ) {
-          if ( RequestData.Dk( "urltype" ).Equals( "search" ) ) {
+          if ( RequestData.GetValue( "urltype" ).Equals( "search" ) ) {
             RequestData.AI( "url", tableHref );
             RequestData.AI( "urltype", "entityhref" );
             RequestData.AI( "tablename", parser.GetSelect().GetTableName() );
@@ -636,7 +636,7 @@ namespace ODataProvider {
     static void CollectKeyValues( EvdeFen.Sql.ColumnInfo[] columns, StringDictionary<string, string> values, BuilderState state ) {
       foreach ( EvdeFen.Sql.ColumnInfo column in columns ) {
         if ( column.GetIsKey() && ODataRequestBuilder.IsRootEntity( column ) ) {
-          string value = state.Dk( column.GetColumnName() );
+          string value = state.GetValue( column.GetColumnName() );
           if ( !StringHelper.GD( value ) ) {
             values.O( column.GetColumnName(), value );
           }
@@ -699,9 +699,9 @@ namespace ODataProvider {
 
       pagingToken = nextLink;
 
-      if ( isFirstResult && !StringHelper.GD( result.Dk( "meta:keeppaging" ) ) ) {
+      if ( isFirstResult && !StringHelper.GD( result.GetValue( "meta:keeppaging" ) ) ) {
         keepPaging = true;
-        nextLink = result.Dk( "meta:keeppaging" );
+        nextLink = result.GetValue( "meta:keeppaging" );
       } else {
         // The next link is recomputed unless a link is already set and no chain is pending.
         if ( !( !StringHelper.GD( nextLink ) && StringHelper.GD( pendingLink ) ) && result.Dx() ) {
@@ -711,7 +711,7 @@ namespace ODataProvider {
             nextLink = ODataRequestBuilder.BuildQueryFromHeaders( result, RequestData );
           } else {
             if ( result.DU().ContainsKey( "meta:nextpage" ) ) {
-              string nextPage = result.Dk( "meta:nextpage" );
+              string nextPage = result.GetValue( "meta:nextpage" );
               if ( !StringHelper.GD( pendingLink ) && !StringHelper.GD( nextPage ) ) {
                 // A page's own next link goes in front of the remaining chain, so its pages are
                 // read before the chain goes on.

@@ -234,7 +234,7 @@ namespace ODataProvider {
 			bool flag = !this.UseIdUrl || ignoreId || row == null;
 			if ( !flag )
 			{
-				builder.vQ(row.Dk("id"));
+				builder.vQ(row.GetValue("id"));
 			}
 			else
 			{
@@ -293,12 +293,12 @@ namespace ODataProvider {
 								flag = StringHelper.GD(column.InternalColumnName);
 								if ( !flag )
 								{
-									literal = row.Dk(column.InternalColumnName);
+									literal = row.GetValue(column.InternalColumnName);
 								}
 								flag = !(literal == null);
 								if ( !flag )
 								{
-									literal = row.Dk(column.Name);
+									literal = row.GetValue(column.Name);
 								}
 							}
 							flag = name.StartsWith("EvdeFen.") || StringHelper.GD(literal);
@@ -379,11 +379,11 @@ namespace ODataProvider {
 							{
 								dataType = ODataRequestBuilder.GetDataTypeName(column.GetDataType());
 							}
-							string literal = row.Dk(name);
+							string literal = row.GetValue(name);
 							flag = !ignoreId;
 							if ( !flag )
 							{
-								literal = row.Dk(name);
+								literal = row.GetValue(name);
 							}
 							flag = !isKey || literal != null || !dataType.Equals("Edm.String");
 							if ( !flag )
@@ -635,7 +635,7 @@ namespace ODataProvider {
 				bool flag = !row.DU().ContainsKey(name);
 				if ( !flag )
 				{
-					string text = row.Dk(name);
+					string text = row.GetValue(name);
 					flag = StringHelper.GD(text);
 					if ( !flag )
 					{
@@ -687,7 +687,7 @@ namespace ODataProvider {
 			flag = query.X() <= 0;
 			if ( !flag )
 			{
-				url = request.Dk("fullurl");
+				url = request.GetValue("fullurl");
 				flag = !url.Contains(response.GetValueAt(nameKey, 0));
 				if ( !flag )
 				{
@@ -1397,17 +1397,17 @@ namespace ODataProvider {
 			flag = results.Length <= 0;
 			if ( !flag )
 			{
-				flag = !this.UseIdUrl || !StringHelper.GD(results[0].Dk("id"));
+				flag = !this.UseIdUrl || !StringHelper.GD(results[0].GetValue("id"));
 				if ( !flag )
 				{
 					newId = this.BuildKeyPredicate(null, table, this.GetODataVersionNumber(), true, results[0], "");
 				}
 				else
 				{
-					flag = this.UseIdUrl || StringHelper.GD(results[0].Dk("id"));
+					flag = this.UseIdUrl || StringHelper.GD(results[0].GetValue("id"));
 					if ( !flag )
 					{
-						this.ApplyKeyFromId(results[0], args, results[0].Dk("id"), columns);
+						this.ApplyKeyFromId(results[0], args, results[0].GetValue("id"), columns);
 					}
 				}
 			}

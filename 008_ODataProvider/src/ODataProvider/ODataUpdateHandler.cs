@@ -91,7 +91,7 @@ namespace ODataProvider {
         string[] keyArr = result[0].Do("*");
         for (int i = 0; i < result.Length; i++) {
           BuilderState row = result[i];
-          string etag = EncodeEtag(row.Dk("etag"));
+          string etag = EncodeEtag(row.GetValue("etag"));
           string entityPath = BuildKeyPredicate(dictionary, table, version, false, row, "");
 
           // Add the update operation to the batch
@@ -124,7 +124,7 @@ namespace ODataProvider {
             while (keys.Dn()) {
               string key = (string)keys.DS();
               string columnName = aliasMap.e(key);
-              idents.s(columnName, row.Dk(columnName));
+              idents.s(columnName, row.GetValue(columnName));
             }
             batchArray.Add(idents);
           } else {
@@ -184,7 +184,7 @@ namespace ODataProvider {
         NameValueStore idents = (NameValueStore)batchArray.vJ(i);
         BuilderState resultRow = Context.CreateItem();
         BuilderState response = results[i];
-        String errorMessage = response.Dk("error_message");
+        String errorMessage = response.GetValue("error_message");
         resultRow.AI("ErrorMessage", errorMessage);
         resultRow.AI("Success", StringHelper.GD(errorMessage) ? "True" : "False");
         for (int index = 0; index < identcolumnnames.Length; index++) {

@@ -52,7 +52,7 @@ internal class RefreshOAuthToken : ConnectionCommandBase,IRequestEvents {
     }
   } // Execute
   public void ThrowError(CommandArguments args) {
-    string message = args.GetWorkItem().Dk("message");
+    string message = args.GetWorkItem().GetValue("message");
     throw ErrorMessages.CreateError("500",message);
   } // ThrowError
   public void OnResponse(ValueList<BuilderState> response) {

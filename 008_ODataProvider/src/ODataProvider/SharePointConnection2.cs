@@ -2035,7 +2035,7 @@ namespace ODataProvider
 				{
 					BuilderState row = rowEnumerator.get_Current();
 
-					string name = row.Dk("info:name");
+					string name = row.GetValue("info:name");
 					if (name != null)
 					{
 						// Names are lowercased with whitespace removed to match stored keys.
@@ -2044,7 +2044,7 @@ namespace ODataProvider
 						name = StringHelper.jn(name.ToLower(), "\\s+", "");
 						if (!connectionProperties.ContainsKey(name))
 						{
-							string defaultValue = row.Dk("info:default");
+							string defaultValue = row.GetValue("info:default");
 							connectionProperties.O(name, (defaultValue == null ? "" : defaultValue));
 						}
 					}
@@ -2076,7 +2076,7 @@ namespace ODataProvider
 					while (rowEnumerator.MoveNext())
 					{
 						BuilderState row = rowEnumerator.get_Current();
-						string type = row.Dk("info:type");
+						string type = row.GetValue("info:type");
 						// Rows of type SUMMARY describe the provider, not a property, and are left
 						// out.
 						if (!StringHelper.EqualsIgnoreCase("SUMMARY", type))

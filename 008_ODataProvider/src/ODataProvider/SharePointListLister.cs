@@ -21,15 +21,15 @@ namespace ODataProvider {
       using (ColumnEnumerator<BuilderState> enumerator = lists.b()) {
         while (enumerator.MoveNext()) {
           BuilderState list = enumerator.Current;
-          string title = list.Dk("content_properties_title");
-          string entity = list.Dk("content_properties_ListItemEntityTypeFullName");
+          string title = list.GetValue("content_properties_title");
+          string entity = list.GetValue("content_properties_ListItemEntityTypeFullName");
           // Removes the "SP.Data." prefix from the item entity type name, so
           // "SP.Data.TasksListItem" becomes "TasksListItem".
           if (StringHelper.StartsWith(entity, "SP.Data.", true)) {
             entity = StringHelper.Replace(entity, "SP.Data.", "");
           }
-          string href = ServiceUrl + "_api/" + list.Dk("link@href") + "/Items";
-          AddListTable(args, title, href, "EntitySet", entity, list.Dk("content_properties_EntityTypeName"), list.Dk("content_properties_ItemCount"));
+          string href = ServiceUrl + "_api/" + list.GetValue("link@href") + "/Items";
+          AddListTable(args, title, href, "EntitySet", entity, list.GetValue("content_properties_EntityTypeName"), list.GetValue("content_properties_ItemCount"));
         }
       }
     }

@@ -30,7 +30,7 @@ namespace ODataProvider
 			  base.Initialize(context);
 			EvdeFen.Sql.SqlTable table = Query.GetStatement().GetTable();
 			///Check edition.
-			string edition = StringHelper.IfEmpty(RequestData.Dk("edition"), ""); 
+			string edition = StringHelper.IfEmpty(RequestData.GetValue("edition"), ""); 
 			///Get existing state object.
 			int rowsPushed = 0;
 			BatchManager stateStore = (BatchManager)context.GetContextProperty("statestore");
@@ -86,7 +86,7 @@ namespace ODataProvider
 				throw (ErrorMessages.CreateError("SharePoint Exception", ExceptionMessages.GetMessage(ex), new object[0]));
 			}
 			
-			if ((StringHelper.GD(RequestData.Dk("list"))))
+			if ((StringHelper.GD(RequestData.GetValue("list"))))
 			{
 				RequestData.AI("list", context.GetVariable("Table"));
 				RequestData.AI("query:table", context.GetVariable("Table"));
@@ -100,10 +100,10 @@ namespace ODataProvider
 			{
 				maxRows = this.Query.GetSelect().GetLimit();
 			}
-			if ((!StringHelper.GD(RequestData.Dk("rows@next"))))
+			if ((!StringHelper.GD(RequestData.GetValue("rows@next"))))
 			{
 				/// Nextpage token
-				RequestData.AI("itemmarker", RequestData.Dk("rows@next"));
+				RequestData.AI("itemmarker", RequestData.GetValue("rows@next"));
 			}
 			else if (isExternalList)
 			{
@@ -152,7 +152,7 @@ namespace ODataProvider
 				{
 					ColumnCollection resolvedColumns = new ColumnCollection(ColumnInfoProvider.n(Connection, table.GetCatalog(), table.GetSchema(), Query.GetStatement().GetResolvedTableName(table.GetName())));
 					bool ignoreViewFilter = StringHelper.ToBool(Connection.GetConnectionProperty("IgnoreViewFilter"), true);
-					String viewId = RequestData.Dk("viewid");
+					String viewId = RequestData.GetValue("viewid");
 					if ((!StringHelper.GD(viewId)))
 					{
 						ignoreViewFilter = false;
@@ -163,7 +163,7 @@ namespace ODataProvider
 					}
 					else
 					{
-						RequestData.AI("filter", this.StateStore.G("CAMLQuery", this.Query.GetSelect(), resolvedColumns, RequestData.Dk("edition"), ignoreViewFilter, IsSmallList));
+						RequestData.AI("filter", this.StateStore.G("CAMLQuery", this.Query.GetSelect(), resolvedColumns, RequestData.GetValue("edition"), ignoreViewFilter, IsSmallList));
 					}
 					if ((!StringHelper.GD(context.GetVariable("SPSelectColumns"))))
 					{
@@ -171,7 +171,7 @@ namespace ODataProvider
 					}
 					else
 					{
-						RequestData.AI("fields", this.StateStore.G("SPSelectColumns", this.Query.GetSelect(), resolvedColumns, RequestData.Dk("edition"), ignoreViewFilter, IsSmallList));
+						RequestData.AI("fields", this.StateStore.G("SPSelectColumns", this.Query.GetSelect(), resolvedColumns, RequestData.GetValue("edition"), ignoreViewFilter, IsSmallList));
 					}
 				}
 				catch (Exception ex)
@@ -729,7 +729,7 @@ namespace ODataProvider
 			  base.Initialize(context);
 			string operationName = context.GetVariable("operationname");
 			//Adds the list to datalist.
-			RequestData.AI("nextpage", RequestData.Dk("rows@next"));
+			RequestData.AI("nextpage", RequestData.GetValue("rows@next"));
 			if ((!StringHelper.GD(context.GetVariable("id"))))
 			{
 				string[] idParts = StringHelper.sZ(context.GetVariable("id"), "|");
@@ -991,15 +991,15 @@ namespace ODataProvider
                 ///
                 BuilderState assignment = assignments.Items.K(i);
                 RoleMemberReader reader = new RoleMemberReader();
-                if (!StringHelper.GD(assignment.Dk("MemberDeferred")))
+                if (!StringHelper.GD(assignment.GetValue("MemberDeferred")))
                 {
-                    RequestData.AI("MemberDeferred", assignment.Dk("MemberDeferred"));
+                    RequestData.AI("MemberDeferred", assignment.GetValue("MemberDeferred"));
                     ((BusItemCaller)context).CallWithCallback(new GetRoleAssignmentMemberActivity(), RequestData, reader);
                     reader.RequireSingleMember();
                     ///
                     /// Get role list of the member.
                     ///
-                    RequestData.AI("roledefinitionbindingsdeferred", assignment.Dk("roledefinitionbindingsdeferred"));
+                    RequestData.AI("roledefinitionbindingsdeferred", assignment.GetValue("roledefinitionbindingsdeferred"));
                     ((BusItemCaller)context).CallWithCallback(new GetRoleDefinitionBindings(), RequestData, reader);
                     reader.CollectMembers();
                 }
@@ -1065,7 +1065,7 @@ namespace ODataProvider
                 foreach (Object binding in bindings)
                 {
                     BuilderState row = (BuilderState)binding;
-                    mask = mask | StringHelper.sU(row.Dk("PermissionLow"), 0L);
+                    mask = mask | StringHelper.sU(row.GetValue("PermissionLow"), 0L);
                 }
                 long value = mask;
                 string result = "" + value;

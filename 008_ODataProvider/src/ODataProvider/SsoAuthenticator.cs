@@ -41,7 +41,7 @@ namespace ODataProvider {
     /// to be set on the request.
     /// </summary>
     public static void ConfigureSsoCookie(EvdeFen.Sql.IDataConnection connection, CommandArguments args, BuilderState requestData) {
-      if (StringHelper.GD(requestData.Dk("url"))) {
+      if (StringHelper.GD(requestData.GetValue("url"))) {
         throw ErrorMessages.CreateError("500", "The URL is required", new object[0]);
       }
 
@@ -53,7 +53,7 @@ namespace ODataProvider {
           if (!StringHelper.GD(connection.GetConnectionProperty("SSODomain"))) {
             requestData.AI("SSODomain", connection.GetConnectionProperty("SSODomain"));
           }
-          requestData.AI("siteurl", requestData.Dk("url"));
+          requestData.AI("siteurl", requestData.GetValue("url"));
 
           SessionCookieSetter cookieSetter = new SessionCookieSetter();
           cookieSetter.ApplySession(args, requestData);

@@ -184,8 +184,8 @@ internal class StoredProcedureOperation : ODataRequestBuilder, ConnectionCommand
             if (!StringHelper.GD(ServiceUrl)) {
               url.vQ(ServiceUrl);
             } else {
-                if (!StringHelper.GD(RequestData.Dk("url"))) {
-                    url.vQ(RequestData.Dk("url"));
+                if (!StringHelper.GD(RequestData.GetValue("url"))) {
+                    url.vQ(RequestData.GetValue("url"));
                 }
             }
           }

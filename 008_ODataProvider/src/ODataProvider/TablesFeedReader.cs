@@ -293,7 +293,7 @@ namespace ODataProvider
             ValueList<BuilderState> rcr = reader.GetItems();
 
             this.tablex = new TableEntry();
-            this.tablex.Name = rcr.G() == 0 ? TextHelper.Substring(this.ServiceRoot, this.ServiceRoot.LastIndexOf('/') + 1) : rcr.Cy(0).Dk("name");
+            this.tablex.Name = rcr.G() == 0 ? TextHelper.Substring(this.ServiceRoot, this.ServiceRoot.LastIndexOf('/') + 1) : rcr.Cy(0).GetValue("name");
             this.tablex.Url = (this.ServiceRoot.EndsWith("/") ? TextHelper.Substring(this.ServiceRoot, 0, this.ServiceRoot.Length - 1) : this.ServiceRoot);
             // table_format is 2 only when the root element was an entry, so a single entry is
             // reported as a Singleton.

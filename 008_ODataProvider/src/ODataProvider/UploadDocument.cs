@@ -64,9 +64,9 @@ namespace ODataProvider
 						// The document name is published both under its own key and as FileRef.
 						if (StringHelper.EqualsIgnoreCase("document_name", key))
 						{
-							args.SetProperty("FileRef", transferred.Dk(key));
+							args.SetProperty("FileRef", transferred.GetValue(key));
 						}
-						args.SetProperty(key, transferred.Dk(key));
+						args.SetProperty(key, transferred.GetValue(key));
 					}
 					try
 					{
