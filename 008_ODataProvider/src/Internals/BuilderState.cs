@@ -96,7 +96,7 @@ namespace ODataProvider
 		{
 			if (name.Length > 1 && name.EndsWith("#"))
 			{
-				this.AH(name.Substring(0, name.Length - 1), value);
+				this.AddValue(name.Substring(0, name.Length - 1), value);
 				return;
 			}
 			List<string> list = this.ValuesOf(name, true);
@@ -113,7 +113,7 @@ namespace ODataProvider
 		}
 
 		/// <summary>Adds a value under the name.</summary>
-		public void AH(string name, string value) { this.ValuesOf(name, true).Add(value); }
+		public void AddValue(string name, string value) { this.ValuesOf(name, true).Add(value); }
 
 		/// <summary>Sets the values under the name from the list.</summary>
 		public void AQ(string name, EventQueue list)
@@ -142,7 +142,7 @@ namespace ODataProvider
 		internal string[] SetNames() { return this.names.ToArray(); }
 
 		/// <summary>The names, in the order first set (and those of the cells of a row passed as it is).</summary>
-		public string[] Dw()
+		public string[] GetNames()
 		{
 			if (!this.cached.ReadOnly) return this.names.ToArray();
 			List<string> all = new List<string>(this.names);
@@ -151,15 +151,15 @@ namespace ODataProvider
 		}
 
 		/// <summary>The values under the name; for "*" the names.</summary>
-		public string[] Do(string name)
+		public string[] GetValues(string name)
 		{
-			if (name == "*") return this.Dw();
+			if (name == "*") return this.GetNames();
 			List<string> list = this.ValuesOf(name, false);
 			return list == null ? new string[0] : list.ToArray();
 		}
 
 		/// <summary>Takes the names and values of another item (in addition to its own).</summary>
-		public void DR(BuilderState other)
+		public void CopyFrom(BuilderState other)
 		{
 			foreach (string name in other.names)
 			{
@@ -200,7 +200,7 @@ namespace ODataProvider
 		/// <summary>Sets the value under the name; a name ending in # adds it as the next value under the name.</summary>
 		public void SetValue(string name, string value)
 		{
-			if (name.EndsWith("#")) this.AH(name.Substring(0, name.Length - 1), value);
+			if (name.EndsWith("#")) this.AddValue(name.Substring(0, name.Length - 1), value);
 			else this.AI(name, value);
 		}
 

@@ -29,7 +29,7 @@ namespace ODataProvider
 			this.cookies = Get("cookies");
 			// header:name#/header:value# pairs and header:NAME inputs are sent as headers, cookie:NAME inputs as cookies.
 			for (int i = 0; i < this.item.GetIndex("header:name#"); i++) this.headers.s(this.item.GetValueAt("header:name#", i), this.item.GetValueAt("header:value#", i) ?? "");
-			foreach (string name in this.item.Dw())
+			foreach (string name in this.item.GetNames())
 			{
 				if (name.StartsWith("header:", StringComparison.OrdinalIgnoreCase) && !name.EndsWith("#")) this.headers.s(name.Substring(7), Get(name));
 				else if (name.StartsWith("cookie:", StringComparison.OrdinalIgnoreCase) && !name.EndsWith("#"))
@@ -940,11 +940,11 @@ namespace ODataProvider
 		/// <summary>Copies the values of one item into another (keeping values already there when asked).</summary>
 		public static void jL(BuilderState from, BuilderState to, bool keepExisting)
 		{
-			foreach (string name in from.Dw())
+			foreach (string name in from.GetNames())
 			{
 				if (keepExisting && to.GetIndex(name) > 0) continue;
 				to.Remove(name);
-				foreach (string value in from.Do(name)) to.AH(name, value);
+				foreach (string value in from.GetValues(name)) to.AddValue(name, value);
 			}
 		}
 
@@ -964,7 +964,7 @@ namespace ODataProvider
 		{
 			string prefix = pattern.TrimEnd('*');
 			NameValueStore values = new NameValueStore();
-			foreach (string name in item.Dw())
+			foreach (string name in item.GetNames())
 				if (name.StartsWith(prefix, StringComparison.OrdinalIgnoreCase)) values.s(name.Substring(prefix.Length), item.GetValue(name));
 			return values;
 		}

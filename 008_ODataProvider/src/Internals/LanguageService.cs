@@ -38,7 +38,7 @@ namespace ODataProvider
 		/// <summary>Takes the connection's OAuth settings (OAuth*) the operation's settings don't give.</summary>
 		public static void ew(BuilderState settings, BuilderState connection)
 		{
-			foreach (string name in connection.Dw())
+			foreach (string name in connection.GetNames())
 			{
 				if (name.StartsWith("OAuth", StringComparison.OrdinalIgnoreCase) && GD(settings.GetValue(name))) settings.AI(name, connection.GetValue(name));
 			}

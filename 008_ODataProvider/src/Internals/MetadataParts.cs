@@ -64,7 +64,7 @@ namespace ODataProvider
 				}
 				if (all)
 				{
-					string[] names = rows.Count > 0 ? rows[0].Dw() : new string[0];
+					string[] names = rows.Count > 0 ? rows[0].GetNames() : new string[0];
 					foreach (string name in names) list.Add(new ColumnInfo(name, ColumnInfo.DATA_TYPE_VARCHAR, 2000));
 				}
 				else
@@ -217,7 +217,7 @@ namespace ODataProvider
 		public BuilderState V() { return Item; }
 
 		/// <summary>Takes the names and values of the item (in addition to its own).</summary>
-		public void rH(BuilderState values) { Item.DR(values); }
+		public void rH(BuilderState values) { Item.CopyFrom(values); }
 
 		/// <summary>An item with a name and its flags (the authentication item of a request).</summary>
 		public PropertyBag(string name, bool first, bool second) : this()
@@ -238,13 +238,13 @@ namespace ODataProvider
 		public BuilderState GetProperties() { return this.Item; }
 
 		/// <summary>Takes the names and values of the item (in addition to its own).</summary>
-		public void CopyFrom(BuilderState values) { this.Item.DR(values); }
+		public void CopyFrom(BuilderState values) { this.Item.CopyFrom(values); }
 
 		/// <summary>The names that begin with the prefix ("" all), in the order first set.</summary>
 		public EventQueue GetNames(string prefix)
 		{
 			EventQueue names = new EventQueue();
-			foreach (string name in this.Item.Dw()) if (name.StartsWith(prefix ?? "", StringComparison.OrdinalIgnoreCase)) names.Add(name);
+			foreach (string name in this.Item.GetNames()) if (name.StartsWith(prefix ?? "", StringComparison.OrdinalIgnoreCase)) names.Add(name);
 			return names;
 		}
 
@@ -255,11 +255,11 @@ namespace ODataProvider
 		public static PropertyBag Normalize(PropertyBag item, bool stripPrefixes)
 		{
 			PropertyBag copy = new PropertyBag();
-			foreach (string name in item.Item.Dw())
+			foreach (string name in item.Item.GetNames())
 			{
 				string target = stripPrefixes && name.IndexOf(':') >= 0 ? name.Substring(name.IndexOf(':') + 1) : name;
 				if (copy.Item.GetIndex(target) > 0) continue;
-				foreach (string value in item.Item.Do(name)) copy.Item.AH(target, value);
+				foreach (string value in item.Item.GetValues(name)) copy.Item.AddValue(target, value);
 			}
 			return copy;
 		}

@@ -83,7 +83,7 @@ namespace ODataProvider
 		{
 			string prefix = pattern.TrimEnd('*');
 			List<string> names = new List<string>();
-			foreach (string name in item.Dw())
+			foreach (string name in item.GetNames())
 				if (name.StartsWith(prefix, StringComparison.OrdinalIgnoreCase)) names.Add(name);
 			return names.ToArray();
 		}

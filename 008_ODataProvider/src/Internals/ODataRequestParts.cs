@@ -81,8 +81,8 @@ namespace ODataProvider
 		/// <summary>Sends the session cookies with the request.</summary>
 		public static void m(string cookies, BuilderState requestData)
 		{
-			requestData.AH("header:name", "Cookie");
-			requestData.AH("header:value", cookies);
+			requestData.AddValue("header:name", "Cookie");
+			requestData.AddValue("header:value", cookies);
 		}
 	}
 
@@ -91,8 +91,8 @@ namespace ODataProvider
 		/// <summary>Where the request's error message and code stand in a failed response (read by the HTTP operation).</summary>
 		public static void jM(BuilderState requestData, string[] messagePaths, string[] codePaths)
 		{
-			foreach (string path in messagePaths) requestData.AH("errormessagepath", path);
-			foreach (string path in codePaths) requestData.AH("errorcodepath", path);
+			foreach (string path in messagePaths) requestData.AddValue("errormessagepath", path);
+			foreach (string path in codePaths) requestData.AddValue("errorcodepath", path);
 		}
 
 		/// <summary>The version number of the text; the current one when it is empty or not a number.</summary>

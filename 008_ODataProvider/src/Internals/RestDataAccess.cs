@@ -69,7 +69,7 @@ namespace ODataProvider
 				string tableName = row.GetValue("TableName");
 				if (name != null && !StringHelper.EqualsIgnoreCase(name, tableName)) continue;
 				System.Collections.Hashtable extra = new System.Collections.Hashtable(StringComparer.OrdinalIgnoreCase);
-				foreach (string key in row.Dw()) extra[key] = row.GetValue(key);
+				foreach (string key in row.GetNames()) extra[key] = row.GetValue(key);
 				tables.Add(new TableInfo(connection.GetCatalogName(), connection.GetSchemaName(), tableName, type, null, row.GetValue("Description"), false, extra));
 			}
 			return tables.ToArray();
@@ -84,7 +84,7 @@ namespace ODataProvider
 			foreach (BuilderState row in Run("SYS_TABLECOLUMNS.RSD", null, input, null, null))
 			{
 				ColumnIndexMap extra = new ColumnIndexMap();
-				foreach (string key in row.Dw()) if (key.StartsWith("other:", StringComparison.OrdinalIgnoreCase)) extra[key] = row.GetValue(key);
+				foreach (string key in row.GetNames()) if (key.StartsWith("other:", StringComparison.OrdinalIgnoreCase)) extra[key] = row.GetValue(key);
 				columns.Add(ColumnInfoFactory.C(connection.GetCatalogName(), connection.GetSchemaName(), table, row.GetValue("ColumnName"), row.GetValue("ColumnSize"), columns.Count, row.GetValue("DataTypeName") ?? row.GetValue("DataType"),
 					StringHelper.ToBool(row.GetValue("IsKey"), false), StringHelper.ToBool(row.GetValue("IsReadOnly"), false), null, row.GetValue("Description"), null, null, false, null, false, false, null, extra));
 			}
@@ -226,7 +226,7 @@ namespace ODataProvider
 			public void WriteItem(ExecutionContext context, PropertyBag item)
 			{
 				BuilderState row = new BuilderState();
-				row.DR(item.Item);
+				row.CopyFrom(item.Item);
 				Items.Add(row);
 			}
 		}

@@ -256,7 +256,7 @@ namespace ODataProvider
 			public void WriteItem(ExecutionContext context, PropertyBag item)
 			{
 				BuilderState row = new BuilderState();
-				row.DR(PropertyBag.Normalize(item, true).GetProperties());
+				row.CopyFrom(PropertyBag.Normalize(item, true).GetProperties());
 				Rows.Add(row);
 			}
 		}
@@ -302,7 +302,7 @@ namespace ODataProvider
 			foreach (BuilderState row in rows)
 			{
 				BuilderState input = new BuilderState();
-				input.DR(row);
+				input.CopyFrom(row);
 				if (parsed.GetUpdate() != null)
 				{
 					foreach (SqlColumn set in statement.GetColumns())
@@ -320,7 +320,7 @@ namespace ODataProvider
 		private List<BuilderState> RunViewOperation(string operationName, BuilderState input, SqlParser parsed, QueryParameterCollection parameters)
 		{
 			PropertyBag inputs = new PropertyBag();
-			inputs.Item.DR(input);
+			inputs.Item.CopyFrom(input);
 			inputs.AU("operationname", operationName);
 			return RunOperation(new ListViewOperation(), inputs, parsed, parameters);
 		}

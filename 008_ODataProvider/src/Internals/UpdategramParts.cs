@@ -366,7 +366,7 @@ namespace ODataProvider
 		private BusItemCaller Runtime()
 		{
 			PropertyBag variables = new PropertyBag();
-			variables.Item.DR(this.input);
+			variables.Item.CopyFrom(this.input);
 			ExecutionContext context = new ExecutionContext(variables, new RowWriter(this));
 			foreach (KeyValuePair<string, object> value in this.values) context.SetValue(value.Key, value.Value);
 			return new BusItemCaller(context);
@@ -376,7 +376,7 @@ namespace ODataProvider
 		{
 			if (item == null || item is ArgumentWrapper) return item;
 			PropertyBag bag = new PropertyBag();
-			bag.Item.DR(item);
+			bag.Item.CopyFrom(item);
 			return new ArgumentWrapper(bag);
 		}
 
@@ -389,7 +389,7 @@ namespace ODataProvider
 			public void WriteItem(ExecutionContext context, PropertyBag item)
 			{
 				BuilderState row = new BuilderState();
-				row.DR(item.Item);
+				row.CopyFrom(item.Item);
 				this.owner.rows.Add(row);
 			}
 		}

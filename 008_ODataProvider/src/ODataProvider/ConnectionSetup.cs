@@ -410,8 +410,8 @@ namespace ODataProvider {
         EventQueue fieldNames = new EventQueue();
         for (int i = 0; i < columnsAndTypes.Length; i++) {
           BuilderState row = columnsAndTypes[i];
-          for (int j = 0; j < row.Do("*").Length; j++) {
-            string columnName = row.Do("*")[j].ToString().ToLower();
+          for (int j = 0; j < row.GetValues("*").Length; j++) {
+            string columnName = row.GetValues("*")[j].ToString().ToLower();
             BatchOperation.ColumnMapping mapping = (BatchOperation.ColumnMapping)columnMap.r(columnName);
             if (mapping == null) {
               throw new ClientException("The '" + columnName + "' column is not found in table.");
@@ -716,7 +716,7 @@ namespace ODataProvider {
 	  public void Execute(CommandArguments args) {
 	    this.context = args;
 	    BuilderState request = args.CreateItem();
-	    request.DR(args.GetVariables());
+	    request.CopyFrom(args.GetVariables());
 	    SharePointConnection2 connection = (SharePointConnection2)args.GetContextProperty("connection");
 	    ConnectionSetup.ApplyConnectionProperties(args, request, connection);
 	    string tableName = args.GetVariable("table");

@@ -87,7 +87,7 @@ namespace ODataProvider
                 if (!StringHelper.GD(args.GetVariable("ReturnID")) && StringHelper.EqualsIgnoreCase(args.GetVariable("ReturnID"), "true"))
                 {
                     BuilderState parser = SharePointConnectionBuilder.RunRequest(context, batch.JP("TransferredData"));
-                    string[] dataKeys = parser.Dw();
+                    string[] dataKeys = parser.GetNames();
                     foreach (string key in dataKeys)
                     {
                         // Every returned key is output under its own name. The document_name value

@@ -108,7 +108,7 @@ namespace ODataProvider {
                 EventQueue keyValuesList = new EventQueue();
                 flag = rows.Length > 0;
                 if (flag) {
-                    string[] allFields = rows[0].Do("*");
+                    string[] allFields = rows[0].GetValues("*");
                     index = 0;
                     while (index < rows.Length) {
                         BuilderState row = rows[index];

@@ -234,7 +234,7 @@ public DocumentMapper(CommandArguments d, string g){
 	MoveTo("//");
 	bool k = DataSource != null;
 	if(k){
-		this.attributeNames = DataSource.GetVariables().Do("attr#");
+		this.attributeNames = DataSource.GetVariables().GetValues("attr#");
 	}
 }
 /// <summary>
@@ -442,7 +442,7 @@ public EventQueue ReadRecords(string d){
 				MoveTo((string)k.vJ(n));
 				this.AddAttributeValues(p, "@", false, 0, q);
 			}
-			string[] x = DataSource != null ? DataSource.GetVariables().Do("rawxml#") : new string[0];
+			string[] x = DataSource != null ? DataSource.GetVariables().GetValues("rawxml#") : new string[0];
 			for(int v = 0; v < x.Length; v++){
 				this.AddAttributeValues((string)k.vJ(n), DataSource.GetVariable(x[v]), true, v, q);
 			}
@@ -815,7 +815,7 @@ public string MapAttributeName(CommandArguments d, string g){
 public static NameValueStore LoadNodeTable(CommandArguments d, string[] g){
 	NameValueStore k = new NameValueStore();
 	for(int n = 0; n < g.Length; n++){
-		string[] p = d.GetVariables().Do(g[n]);
+		string[] p = d.GetVariables().GetValues(g[n]);
 		for(int q = 0; q < p.Length; q++){
 			string v = p[q];
 			string x = d.GetVariable(v);

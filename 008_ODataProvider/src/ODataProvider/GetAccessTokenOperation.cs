@@ -17,7 +17,7 @@ namespace ODataProvider
         public void Execute(CommandArguments args)
         {
             BuilderState settings = args.CreateItem();
-            settings.DR(args.GetVariables());
+            settings.CopyFrom(args.GetVariables());
             OAuthSettingsCopier.CopySettings(args, settings);
             if (StringHelper.GD(settings.GetValue("granttype")))
             {

@@ -16,7 +16,7 @@ namespace ODataProvider
         public void Execute(CommandArguments args)
         {
             BuilderState settings = args.CreateItem();
-            settings.DR(args.GetVariables());
+            settings.CopyFrom(args.GetVariables());
             OAuthSettingsCopier.CopySettings(args, settings);
             OAuthFlow.LoadOAuthSettings(settings);
             if (StringHelper.GD(settings.GetValue("OAuthAuthorizationUrl")))

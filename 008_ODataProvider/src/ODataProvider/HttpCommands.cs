@@ -312,7 +312,7 @@ internal sealed class HttpSchema {
 		{
 		settings=args.CreateItem();
 		settings.AI("connectionpoolkey","HttpOps");
-		settings.DR(args.GetVariables());
+		settings.CopyFrom(args.GetVariables());
 		}
 		HttpRequest connection=new HttpRequest(settings);
 		return connection;

@@ -56,7 +56,7 @@ namespace ODataProvider {
 
             flag = rows.Length > 0;
             if (flag) {
-                string[] fieldNames = rows[0].Dw();
+                string[] fieldNames = rows[0].GetNames();
                 int index = 0;
                 while (index < rows.Length) {
                     body.vQ("--changeset_" + changesetId + "\r\n");

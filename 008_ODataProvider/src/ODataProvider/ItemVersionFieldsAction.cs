@@ -104,7 +104,7 @@ namespace ODataProvider
             for (int i = 0; i < rows.Length; i++)
             {
                 args.GetWorkItem().DB(true);
-                args.GetWorkItem().DR(rows[i]);
+                args.GetWorkItem().CopyFrom(rows[i]);
                 args.PushResult();
             }
         }

@@ -345,7 +345,7 @@ namespace ODataProvider
                     am = aw.Current;
                     au = Context.GetWorkItem();
                     au.Remove("*");
-                    au.DR(am);
+                    au.CopyFrom(am);
                     Context.PushResult();
                 }
             }

@@ -275,8 +275,8 @@ namespace ODataProvider{
 				state.Remove("url");
 			}
 			if (!StringHelper.GD(connection.GetConnectionProperty("_persist_sapbotoken"))) {
-				state.AH("header:name", "X-SAP-LogonToken");
-				state.AH("header:value", connection.GetConnectionProperty("_persist_sapbotoken"));
+				state.AddValue("header:name", "X-SAP-LogonToken");
+				state.AddValue("header:value", connection.GetConnectionProperty("_persist_sapbotoken"));
 			}
 		}
 

@@ -33,8 +33,8 @@ namespace ODataProvider {
       // Asks the server for a CSRF token only when one is required and none is stored on the
       // connection yet.
       if (UseCsrfToken && StringHelper.GD(Connection.GetConnectionProperty("_sapcsrftoken"))) {
-        RequestData.AH("header:name", "X-CSRF-Token");
-        RequestData.AH("header:value", "Fetch");
+        RequestData.AddValue("header:name", "X-CSRF-Token");
+        RequestData.AddValue("header:value", "Fetch");
       }
 
       args.CallWithCallback(new ClearOperation(), RequestData, this);

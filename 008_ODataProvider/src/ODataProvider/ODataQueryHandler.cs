@@ -574,8 +574,8 @@ namespace ODataProvider {
         // Column names holding brackets are recorded for renaming so they can be matched against
         // result paths.
         if ( column.GetColumnName().IndexOf( '[' ) > -1 || column.GetColumnName().IndexOf( ']' ) > -1 ) {
-          state.AH( "renamepath", column.GetColumnName() );
-          state.AH( "rename", column.GetColumnName().ToLower() );
+          state.AddValue( "renamepath", column.GetColumnName() );
+          state.AddValue( "rename", column.GetColumnName().ToLower() );
         }
       }
       state.AI( "collections", "" + collections );

@@ -570,7 +570,7 @@ namespace ODataProvider {
 					}
 					string[] inlinePrefixes = new[]{((prefix + "_results_")), ((prefix + "_")), "link_inline_feed_entry_content_properties_", "link_inline_entry_content_properties_", "link_inline_feed_entry_content_properties_", "link_inline_entry_content_properties_", "link_inline_feed_entry_properties_", "link_inline_entry_properties_", "link_inline_feed_entry_properties_", "link_inline_entry_properties_"};
 					string[] rootPrefixes = new[]{"d_results_", "d_", "content_properties_", "properties_"};
-					string[] names = row.Dw();
+					string[] names = row.GetNames();
 					for ( int index = 0;  (index < names.Length); index++ ) {
 						string name = names[index];
 						flag = StringHelper.GD(rootName);
@@ -1193,7 +1193,7 @@ namespace ODataProvider {
 								this.LoadEntityMetadata(entitySet, args, columns, keys, names);
 							}
 							loaded = true;
-							string[] fieldNames = rows[index].Dw();
+							string[] fieldNames = rows[index].GetNames();
 							string entry = this.SerializeEntity(rows[index], contentType, version, names, columns, keys, fieldNames, "", contentType.Equals("application/atom+xml") ? indent + "      " : indent + "  ");
 							flag = builder.X() <= 0 || StringHelper.GD(entry);
 							if ( !flag )
@@ -1845,8 +1845,8 @@ namespace ODataProvider {
 			flag = StringHelper.GD(this.Connection.GetConnectionProperty("_sapcsrftoken"));
 			if ( !flag )
 			{
-				this.RequestData.AH("header:name", "X-CSRF-Token");
-				this.RequestData.AH("header:value", this.Connection.GetConnectionProperty("_sapcsrftoken"));
+				this.RequestData.AddValue("header:name", "X-CSRF-Token");
+				this.RequestData.AddValue("header:value", this.Connection.GetConnectionProperty("_sapcsrftoken"));
 			}
 			flag = StringHelper.GD(this.Connection.GetConnectionProperty("_sapcookie"));
 			if ( !flag )

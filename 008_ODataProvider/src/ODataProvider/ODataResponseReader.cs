@@ -41,7 +41,7 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
     base.Context = args;
     SetODataVersion(base.Context.GetVariable("odataversion"));
     useIdUrl = StringHelper.ToBool(base.Context.GetVariable("useidurl"), useIdUrl);
-    String [] parentIdNames = args.GetVariables().Do("parentid:*");
+    String [] parentIdNames = args.GetVariables().GetValues("parentid:*");
     foreach (String name in parentIdNames) {
       // Strips the 9-character "parentid:" prefix, so "parentid:Orders" is stored as "Orders".
       parentIds.O(TextHelper.Substring(name, 9), args.GetVariable(name));

@@ -88,7 +88,7 @@ namespace ODataProvider {
       condition = StringHelper.GD(Connection.GetConnectionProperty("UpdateHTTPMethod"));
       if (!condition) { HttpMethod = StringHelper.ToUpperCase(Connection.GetConnectionProperty("UpdateHTTPMethod")); }
       if (result.Length > 0) {
-        string[] keyArr = result[0].Do("*");
+        string[] keyArr = result[0].GetValues("*");
         for (int i = 0; i < result.Length; i++) {
           BuilderState row = result[i];
           string etag = EncodeEtag(row.GetValue("etag"));

@@ -121,7 +121,7 @@ internal abstract class RequestBase : ProtocolBase
 			KerberosSpn = args.GetVariable("kerberosspn");
 			KerberosRealm = args.GetVariable("kerberosrealm");
 			KerberosKdc = args.GetVariable("kerberoskdc");
-			string[] cookieKeys = Parameters.GetVariables().Do("cookie:*");
+			string[] cookieKeys = Parameters.GetVariables().GetValues("cookie:*");
 			if (cookieKeys != null)
 			{
 				for (int index = 0; index < cookieKeys.Length; index++)

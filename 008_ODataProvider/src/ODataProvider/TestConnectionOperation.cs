@@ -18,8 +18,8 @@ namespace ODataProvider{
 			bool flag3 = UseCsrfToken && StringHelper.GD(Connection.GetConnectionProperty("_sapcsrftoken"));
 			if (flag3)
 			{
-				RequestData.AH("header:name", "X-CSRF-Token");
-				RequestData.AH("header:value", "Fetch");
+				RequestData.AddValue("header:name", "X-CSRF-Token");
+				RequestData.AddValue("header:value", "Fetch");
 			}
 			j.CallWithCallback(new ClearOperation(), RequestData, this);
 			bool flag4 = !tablesFound;

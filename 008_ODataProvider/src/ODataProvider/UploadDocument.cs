@@ -57,7 +57,7 @@ namespace ODataProvider
 				if (!StringHelper.GD(args.GetVariable("ReturnID")) && StringHelper.EqualsIgnoreCase(args.GetVariable("ReturnID"), "true"))
 				{
 					var transferred = SharePointConnectionBuilder.RunRequest(context, request.JP("TransferredData"));
-					var keys = transferred.Dw();
+					var keys = transferred.GetNames();
 					for (var index = 0; index < keys.Length; index++)
 					{
 						var key = keys[index];

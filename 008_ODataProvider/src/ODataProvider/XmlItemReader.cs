@@ -696,7 +696,7 @@ namespace ODataProvider {
 							values.AI(column, (string) cells.vS(index));
 						}
 					}
-					item.DR(values);
+					item.CopyFrom(values);
 				}
 				if (itemSink == null) {
 					itemContext.PushResult();

@@ -168,7 +168,7 @@ namespace ODataProvider
 				PropertyBag copy = CallbackHandler.Copy(item);
 				if (filter != null)
 				{
-					foreach (string name in filter.Item.Dw()) if (!string.Equals(filter.m(name), copy.m(name), StringComparison.OrdinalIgnoreCase)) return;
+					foreach (string name in filter.Item.GetNames()) if (!string.Equals(filter.m(name), copy.m(name), StringComparison.OrdinalIgnoreCase)) return;
 				}
 				Items.Add(copy);
 			}
@@ -193,7 +193,7 @@ namespace ODataProvider
 			foreach (string name in item.Item.SetNames())
 			{
 				string target = name.Length > 0 && name.IndexOf(':') < 0 ? SharePointConnectionBuilder.ProviderAlias + ":" + name : name;
-				foreach (string value in item.Item.Do(name)) copy.Item.AH(target, value);
+				foreach (string value in item.Item.GetValues(name)) copy.Item.AddValue(target, value);
 			}
 			MethodInfo receive = Array.Find(callback.GetType().GetMethods(BindingFlags.Public | BindingFlags.Instance), m => m.ReturnType == typeof(void) && m.GetParameters().Length == 1 && m.GetParameters()[0].ParameterType == typeof(BuilderState));
 			if (receive == null) throw new CompileException("mirorel:call", "The callback " + callback.GetType().Name + " takes no items.");
@@ -216,7 +216,7 @@ namespace ODataProvider
 		internal static PropertyBag Copy(PropertyBag item)
 		{
 			PropertyBag copy = new PropertyBag();
-			copy.Item.DR(item.Item);
+			copy.Item.CopyFrom(item.Item);
 			return copy;
 		}
 	}
