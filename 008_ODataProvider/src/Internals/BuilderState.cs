@@ -116,7 +116,7 @@ namespace ODataProvider
 		public void AddValue(string name, string value) { this.ValuesOf(name, true).Add(value); }
 
 		/// <summary>Sets the values under the name from the list.</summary>
-		public void AQ(string name, EventQueue list)
+		public void SetValues(string name, EventQueue list)
 		{
 			List<string> target = this.ValuesOf(name, true);
 			target.Clear();
@@ -178,22 +178,22 @@ namespace ODataProvider
 		}
 
 		/// <summary>The column index map.</summary>
-		public NameValueStore DU() { return this.cached.Indexes; }
+		public NameValueStore GetColumnMap() { return this.cached.Indexes; }
 
 		/// <summary>Sets the column index map.</summary>
 		public void SetColumnMap(NameValueStore indexes) { this.cached.Indexes = indexes; }
 
 		/// <summary>The entries of the result.</summary>
-		public EventQueue Dg() { return this.cached.Entries; }
+		public EventQueue GetEntries() { return this.cached.Entries; }
 
 		/// <summary>Sets the entries of the result.</summary>
-		public void Dz(EventQueue list) { this.cached.Entries = list; }
+		public void SetRow(EventQueue list) { this.cached.Entries = list; }
 
 		/// <summary>Sets the read-only flag.</summary>
-		public void DB(bool value) { this.cached.ReadOnly = value; }
+		public void SetReadOnly(bool value) { this.cached.ReadOnly = value; }
 
 		/// <summary>The read-only flag.</summary>
-		public bool Dx() { return this.cached.ReadOnly; }
+		public bool IsReadOnly() { return this.cached.ReadOnly; }
 
 		// The readable names the script runtime's operations (ListItemOperations.cs, BusItemCaller) call.
 
@@ -212,13 +212,11 @@ namespace ODataProvider
 		}
 
 		/// <summary>Sets the entries of the result.</summary>
-		public void Dz(ObjectList2 list)
+		public void SetRow(ObjectList2 list)
 		{
 			EventQueue entries = new EventQueue();
 			entries.AddRange(list);
-			this.Dz(entries);
+			this.SetRow(entries);
 		}
-
-		public void SetRow(EventQueue list) { this.Dz(list); }
 	}
 }

@@ -295,7 +295,7 @@ namespace ODataProvider
 					AI(column.Key, value == null ? null : Convert.ToString(value, CultureInfo.InvariantCulture));
 				}
 			}
-			DB(readOnly);
+			SetReadOnly(readOnly);
 		}
 
 		public PropertyBag O() { return bag; }
@@ -308,7 +308,7 @@ namespace ODataProvider
 
 		public bool IsOutput() { return resultRow; }
 
-		public void SetBuffered(bool value) { DB(value); }
+		public void SetBuffered(bool value) { SetReadOnly(value); }
 	}
 
 	/// <summary>A statement running on a connection, as the query statistics list it.</summary>

@@ -509,7 +509,7 @@ namespace ODataProvider {
         // item ID. For example, "5,Update" yields "5". With no comma, IndexOf returns -1.
         string itemId = TextHelper.Substring(methodId, 0, methodId.IndexOf(","));
         BuilderState resultRow = SessionFactory.CreateSession();
-        resultRow.DB(true);
+        resultRow.SetReadOnly(true);
         EventQueue values = new EventQueue();
         // Column positions are built once and shared by every result row, in the same order the
         // values are added.
@@ -528,7 +528,7 @@ namespace ODataProvider {
         values.Add(errorDescription);
         values.Add(itemId);
         resultRow.SetColumnMap(resultColumns);
-        resultRow.Dz(values);
+        resultRow.SetRow(values);
         try {
           connectionInfo.b("LastResultInfo", resultRow);
         } catch (Exception ex) {

@@ -73,8 +73,8 @@ namespace ODataProvider
                     EventQueue rowValues = new EventQueue();
                     rowValues.vQ(columnCount);
 
-                    row.Dz(rowValues);
-                    ((EventQueue)row.Dg()).a(versionIndex, values.K(i));
+                    row.SetRow(rowValues);
+                    ((EventQueue)row.GetEntries()).a(versionIndex, values.K(i));
                 }
 
                 for (int i = 0; i < fieldSize; i++)
@@ -91,7 +91,7 @@ namespace ODataProvider
                     // of them than the Version fetch did; more would index past the rows array.
                     for (int n = 0; n < values.r(); n++)
                     {
-                        ((EventQueue)rows[n].Dg()).a(columnIndex, values.K(n));
+                        ((EventQueue)rows[n].GetEntries()).a(columnIndex, values.K(n));
                     }
                 }
             }
@@ -103,7 +103,7 @@ namespace ODataProvider
 
             for (int i = 0; i < rows.Length; i++)
             {
-                args.GetWorkItem().DB(true);
+                args.GetWorkItem().SetReadOnly(true);
                 args.GetWorkItem().CopyFrom(rows[i]);
                 args.PushResult();
             }

@@ -85,7 +85,7 @@ namespace ODataProvider
 
         public void ProcessVersions(ParsedEntry entry)
         {
-            this.context.GetWorkItem().DB(true);
+            this.context.GetWorkItem().SetReadOnly(true);
             this.context.GetWorkItem().SetColumnMap(columnMap);
 
             EventQueue row = new EventQueue();
@@ -97,7 +97,7 @@ namespace ODataProvider
                 object value = entry.propertyValues.vS(v);
                 AddValue(row, name, value);
             }
-            this.context.GetWorkItem().Dz(row);
+            this.context.GetWorkItem().SetRow(row);
 
             this.context.PushResult();
         }

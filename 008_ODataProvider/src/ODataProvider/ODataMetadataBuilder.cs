@@ -42,7 +42,7 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 			if(!(StringHelper.GD(tableInfo.GetExtraInfo("other:TableRealName"))||StringHelper.EqualsIgnoreCase(tableInfo.GetExtraInfo("other:TableRealName"),tableInfo.GetTableName())))ColumnRenames.O(tableInfo.GetExtraInfo("other:TableRealName"),tableInfo.GetTableName());
 		}
 		} catch(System.Exception) { }
-		Context.GetWorkItem().DB(true);model=operation.GetSession();
+		Context.GetWorkItem().SetReadOnly(true);model=operation.GetSession();
 		// With no navigation or relation name, all entity sets are described. With both, the named
 		// entity type is described. With only a relation name, that entity set is described.
 		// Navigation tables skip the last two branches.

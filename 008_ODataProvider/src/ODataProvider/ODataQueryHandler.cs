@@ -686,8 +686,8 @@ namespace ODataProvider {
     void ProcessResult( BuilderState result, bool isLast ) {
       if ( result == null ) { return; }
 
-      if ( isFirstResult && parser != null && result.Dx() ) {
-        NameValueStore values = ( NameValueStore )result.DU();
+      if ( isFirstResult && parser != null && result.IsReadOnly() ) {
+        NameValueStore values = ( NameValueStore )result.GetColumnMap();
         // The OData count is copied to "count" on the first page unless one already exists.
         if ( values.ContainsKey( "odata:count" ) && !values.ContainsKey( "count" ) ) {
           values.s( "count", values.r( "odata:count" ) );
@@ -704,13 +704,13 @@ namespace ODataProvider {
         nextLink = result.GetValue( "meta:keeppaging" );
       } else {
         // The next link is recomputed unless a link is already set and no chain is pending.
-        if ( !( !StringHelper.GD( nextLink ) && StringHelper.GD( pendingLink ) ) && result.Dx() ) {
-          EventQueue entries = ( EventQueue )result.Dg();
+        if ( !( !StringHelper.GD( nextLink ) && StringHelper.GD( pendingLink ) ) && result.IsReadOnly() ) {
+          EventQueue entries = ( EventQueue )result.GetEntries();
 
           if ( UseNextLinkTemplate ) {
             nextLink = ODataRequestBuilder.BuildQueryFromHeaders( result, RequestData );
           } else {
-            if ( result.DU().ContainsKey( "meta:nextpage" ) ) {
+            if ( result.GetColumnMap().ContainsKey( "meta:nextpage" ) ) {
               string nextPage = result.GetValue( "meta:nextpage" );
               if ( !StringHelper.GD( pendingLink ) && !StringHelper.GD( nextPage ) ) {
                 // A page's own next link goes in front of the remaining chain, so its pages are

@@ -511,20 +511,20 @@ namespace ODataProvider {
 		
 		protected internal virtual void WriteResponseMetadata(BuilderState row, bool remap, StringDictionary<string, string> aliases, string rootName, string nextLink, int count, bool hasMore, int maxRows, StringDictionary<string, string> extras, ValueList<string> dateTimeColumns)
 		{
-			bool flag = !row.Dx();
+			bool flag = !row.IsReadOnly();
 			if ( !flag )
 			{
-				this.Context.GetWorkItem().DB(true);
-				this.Context.GetWorkItem().Dz(row.Dg());
-				this.Context.GetWorkItem().SetColumnMap(row.DU());
+				this.Context.GetWorkItem().SetReadOnly(true);
+				this.Context.GetWorkItem().SetRow(row.GetEntries());
+				this.Context.GetWorkItem().SetColumnMap(row.GetColumnMap());
 			}
 			flag = !remap;
 			if ( !flag )
 			{
-				flag = !row.Dx();
+				flag = !row.IsReadOnly();
 				if ( !flag )
 				{
-					NameValueStore values = (NameValueStore) (object) row.DU();
+					NameValueStore values = (NameValueStore) (object) row.GetColumnMap();
 					string prefix = !StringHelper.GD(rootName) ? rootName.ToLower() : "";
 					KeyEnumerator keys = aliases.b();
 					while ( keys.Dn() )
@@ -632,7 +632,7 @@ namespace ODataProvider {
 			while ( index < columns.G() )
 			{
 				string name = columns.Cy(index);
-				bool flag = !row.DU().ContainsKey(name);
+				bool flag = !row.GetColumnMap().ContainsKey(name);
 				if ( !flag )
 				{
 					string text = row.GetValue(name);

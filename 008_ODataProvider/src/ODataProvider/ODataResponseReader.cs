@@ -507,8 +507,8 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
     }
     int index = 0;
     if (headers != null) {
-      NameValueStore columns = (NameValueStore) args.GetWorkItem().DU();
-      EventQueue values = (EventQueue) args.GetWorkItem().Dg();
+      NameValueStore columns = (NameValueStore) args.GetWorkItem().GetColumnMap();
+      EventQueue values = (EventQueue) args.GetWorkItem().GetEntries();
       if (!columns.ContainsKey("fullurl")) {
         // A "fullurl" column is added once. The values are padded with nulls up to its index, so
         // the request URL lines up with that column.

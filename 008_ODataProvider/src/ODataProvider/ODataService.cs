@@ -145,7 +145,7 @@ namespace ODataProvider {
 				}
 				// Count-only output is one "count" column built from the reply bytes, then the row
 				// is emitted and the method returns without running the normal reader.
-				Context.GetWorkItem().DB(true);
+				Context.GetWorkItem().SetReadOnly(true);
 				Context.GetWorkItem().AI("count", StringHelper.jP(b, skipCount, b.Length - skipCount));
 				//Build the response columns.			
 				Context.PushResult();

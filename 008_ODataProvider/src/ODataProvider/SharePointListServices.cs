@@ -364,7 +364,7 @@ namespace ODataProvider
 				}
 				//Emits one row.
 				((RowCounter)PushedRows).Increment();
-				Context.GetWorkItem().Dz(row);
+				Context.GetWorkItem().SetRow(row);
 				Context.PushResult();
 			}
 		}

@@ -673,8 +673,8 @@ namespace ODataProvider {
 					item = itemContext.GetWorkItem();
 				}
 				if (IsCacheContent()) {
-					item.DB(true);
-					item.Dz((EventQueue) resultRows.vS(row));
+					item.SetReadOnly(true);
+					item.SetRow((EventQueue) resultRows.vS(row));
 					item.SetColumnMap(indexes);
 				} else {
 					item.Remove("*");
@@ -691,7 +691,7 @@ namespace ODataProvider {
 							continue;
 						}
 						if (cells.vS(index) is EventQueue) {
-							values.AQ(column, (EventQueue) cells.vS(index));
+							values.SetValues(column, (EventQueue) cells.vS(index));
 						} else {
 							values.AI(column, (string) cells.vS(index));
 						}
@@ -760,8 +760,8 @@ namespace ODataProvider {
 			for (int rowIndex = 0; rowIndex < resultRows.F(); rowIndex++) {
 				BuilderState item = itemContext.CreateItem();
 				if (IsCacheContent()) {
-					item.DB(true);
-					item.Dz((EventQueue) resultRows.vS(rowIndex));
+					item.SetReadOnly(true);
+					item.SetRow((EventQueue) resultRows.vS(rowIndex));
 					item.SetColumnMap(indexes);
 				} else {
 					KeyEnumerator columns = indexes.i();
@@ -774,7 +774,7 @@ namespace ODataProvider {
 							continue;
 						}
 						if (cells.vS(index) is EventQueue) {
-							item.AQ(column, (EventQueue) cells.vS(index));
+							item.SetValues(column, (EventQueue) cells.vS(index));
 						} else {
 							item.AI(column, (string) cells.vS(index));
 						}

@@ -457,8 +457,8 @@ namespace ODataProvider {
 				// Each buffered row is handed on through the same context object, either to the
 				// item handler or to the context's own handler.
 				BuilderState row = this.context.GetWorkItem();
-				row.DB(true);
-				row.Dz(this.outputBuffer.TakeRow());
+				row.SetReadOnly(true);
+				row.SetRow(this.outputBuffer.TakeRow());
 				row.SetColumnMap(this.outputBuffer.GetColumns());
 				if (this.itemHandler == null) {
 					this.context.PushResult();

@@ -199,9 +199,9 @@ namespace ODataProvider
 			if (receive == null) throw new CompileException("mirorel:call", "The callback " + callback.GetType().Name + " takes no items.");
 			// A row a reader passes as it is keeps its cells.
 			ArgumentWrapper received = new ArgumentWrapper(copy);
-			received.DB(item.Item.Dx());
-			received.Dz(item.Item.Dg());
-			received.SetColumnMap(item.Item.DU());
+			received.SetReadOnly(item.Item.IsReadOnly());
+			received.SetRow(item.Item.GetEntries());
+			received.SetColumnMap(item.Item.GetColumnMap());
 			try
 			{
 				receive.Invoke(callback, new object[] { received });
