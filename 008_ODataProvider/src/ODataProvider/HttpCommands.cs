@@ -19,19 +19,19 @@ internal class HttpRequestHelper {
 		{
 		url=TextHelper.Substring(url,0,TextHelper.Substring(url,9).IndexOf('/')+9);
 		}
-		request.qd("UserAgent=EvdeFen Data Provider Engine - www.provider-engine.example - Accepts: gzip");
-		request.qb(StringHelper.EscapeXml(user));
-		request.d(StringHelper.EscapeXml(password));
-		request.q(url);
-		request.b(0);
+		request.Config("UserAgent=EvdeFen Data Provider Engine - www.provider-engine.example - Accepts: gzip");
+		request.SetUser(StringHelper.EscapeXml(user));
+		request.SetPassword(StringHelper.EscapeXml(password));
+		request.SetApplicationUrn(url);
+		request.SetRealmType(0);
 		if(!StringHelper.GD(domain))
 		{
-		request.qd("SSODomain="+domain);
+		request.Config("SSODomain="+domain);
 		}
 		try
 		{
-		request.N();
-		cookie=request.qd("SPOnlineCookie");
+		request.Authenticate();
+		cookie=request.Config("SPOnlineCookie");
 		}
 		finally
 		{
@@ -48,8 +48,8 @@ internal class HttpRequestHelper {
 		{
 		sensitiveParams=new ValueList<string>();
 		}
-		Logger.V(logFile).a(4,"[Request] {0}",new string[]{StringHelper.j(sensitiveParams,request.qd("rawrequest"),"xml",true)});
-		Logger.V(logFile).a(4,"[Response] {0}",new string[]{request.qd("rawresponse")});
+		Logger.V(logFile).a(4,"[Request] {0}",new string[]{StringHelper.j(sensitiveParams,request.Config("rawrequest"),"xml",true)});
+		Logger.V(logFile).a(4,"[Response] {0}",new string[]{request.Config("rawresponse")});
 		}
 		}
 		string result=cookie;
@@ -59,49 +59,49 @@ internal class HttpRequestHelper {
 	{
 		if(!StringHelper.GD(settings.GetValue("proxy_server")))
 		{
-		request.m(settings.GetValue("proxy_server"));
+		request.SetProxyServer(settings.GetValue("proxy_server"));
 		if(!StringHelper.GD(settings.GetValue("proxy_port")))
 		{
-		request.W(StringHelper.ToInt(settings.GetValue("proxy_port"),80));
+		request.SetProxyPort(StringHelper.ToInt(settings.GetValue("proxy_port"),80));
 		}
 		if(!StringHelper.GD(settings.GetValue("proxy_user")))
 		{
-		request.qq(settings.GetValue("proxy_user"));
+		request.SetProxyUser(settings.GetValue("proxy_user"));
 		}
 		if(!StringHelper.GD(settings.GetValue("proxy_password")))
 		{
-		request.r(settings.GetValue("proxy_password"));
+		request.SetProxyPassword(settings.GetValue("proxy_password"));
 		}
 		if(!StringHelper.GD(settings.GetValue("proxy_authscheme")))
 		{
 		string authScheme=settings.GetValue("proxy_authscheme").ToLower();
 		if(authScheme.Equals("basic"))
 		{
-		request.N(0);
+		request.SetProxyAuthScheme(0);
 		}
 		else
 		{
 		if(authScheme.Equals("digest"))
 		{
-		request.N(1);
+		request.SetProxyAuthScheme(1);
 		}
 		else
 		{
 		if(authScheme.Equals("proprietary"))
 		{
-		request.N(2);
+		request.SetProxyAuthScheme(2);
 		}
 		else
 		{
 		if(authScheme.Equals("none"))
 		{
-		request.N(3);
+		request.SetProxyAuthScheme(3);
 		}
 		else
 		{
 		if(authScheme.Equals("ntlm"))
 		{
-		request.N(4);
+		request.SetProxyAuthScheme(4);
 		}
 		}
 		}
@@ -113,25 +113,25 @@ internal class HttpRequestHelper {
 		string sslType=settings.GetValue("proxy_ssltype").ToLower();
 		if(sslType.Equals("always"))
 		{
-		request.qg(1);
+		request.SetProxySSLType(1);
 		}
 		else
 		{
 		if(sslType.Equals("auto"))
 		{
-		request.qg(0);
+		request.SetProxySSLType(0);
 		}
 		else
 		{
 		if(sslType.Equals("never"))
 		{
-		request.qg(2);
+		request.SetProxySSLType(2);
 		}
 		else
 		{
 		if(sslType.Equals("tunnel"))
 		{
-		request.qg(3);
+		request.SetProxySSLType(3);
 		}
 		}
 		}
@@ -142,49 +142,49 @@ internal class HttpRequestHelper {
 		{
 		if(!StringHelper.GD(settings.GetValue("proxy_auto"))&&StringHelper.ToBool(settings.GetValue("proxy_auto"),true))
 		{
-		request.qd("RaiseProxyReadErrors=false");
-		request.a(true);
+		request.Config("RaiseProxyReadErrors=false");
+		request.SetAutoDetectProxy(true);
 		}
 		}
 		if(!StringHelper.GD(settings.GetValue("firewall_server")))
 		{
-		request.qd("FirewallHost="+settings.GetValue("firewall_server"));
+		request.Config("FirewallHost="+settings.GetValue("firewall_server"));
 		if(!StringHelper.GD(settings.GetValue("firewall_port")))
 		{
-		request.qd("FirewallPort="+settings.GetValue("firewall_port"));
+		request.Config("FirewallPort="+settings.GetValue("firewall_port"));
 		}
 		if(!StringHelper.GD(settings.GetValue("firewall_user")))
 		{
-		request.qd("FirewallUser="+settings.GetValue("firewall_user"));
+		request.Config("FirewallUser="+settings.GetValue("firewall_user"));
 		}
 		if(!StringHelper.GD(settings.GetValue("firewall_password")))
 		{
-		request.qd("FirewallPassword="+settings.GetValue("firewall_password"));
+		request.Config("FirewallPassword="+settings.GetValue("firewall_password"));
 		}
 		if(!StringHelper.GD(settings.GetValue("firewall_type")))
 		{
 		string firewallType=settings.GetValue("firewall_type").ToLower();
 		if(firewallType.Equals("none"))
 		{
-		request.qd(System.String.Concat("FirewallType=",0));
+		request.Config(System.String.Concat("FirewallType=",0));
 		}
 		else
 		{
 		if(firewallType.Equals("tunnel"))
 		{
-		request.qd(System.String.Concat("FirewallType=",1));
+		request.Config(System.String.Concat("FirewallType=",1));
 		}
 		else
 		{
 		if(firewallType.Equals("socks4"))
 		{
-		request.qd(System.String.Concat("FirewallType=",2));
+		request.Config(System.String.Concat("FirewallType=",2));
 		}
 		else
 		{
 		if(firewallType.Equals("socks5"))
 		{
-		request.qd(System.String.Concat("FirewallType=",3));
+		request.Config(System.String.Concat("FirewallType=",3));
 		}
 		}
 		}
@@ -196,11 +196,11 @@ internal class HttpRequestHelper {
 		{
 		if(!sslCert.Equals("*"))
 		{
-		request.qk(settings.GetValue("sslcert"));
+		request.AcceptServerCertificate(settings.GetValue("sslcert"));
 		}
 		else
 		{
-		request.qd("AcceptAnyServerCert=true");
+		request.Config("AcceptAnyServerCert=true");
 		}
 		}
 	}
