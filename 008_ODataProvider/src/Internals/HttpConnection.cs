@@ -111,8 +111,8 @@ namespace ODataProvider
 		public string MK() { return Get("kerberoskeytabfile"); }
 
 		/// <summary>The log file and its verbosity (-1 when no log file is set).</summary>
-		public string MY() { return Get("logfile"); }
-		public int pe() { return StringHelper.GD(MY()) ? -1 : GetInt("verbosity", 1); }
+		public string GetLogFile() { return Get("logfile"); }
+		public int GetVerbosity() { return StringHelper.GD(GetLogFile()) ? -1 : GetInt("verbosity", 1); }
 		public string i() { return Get("connectionid"); }
 		public bool? MD() { return GetFlag("hiderequestfromlogfile"); }
 		public bool? MS() { return GetFlag("hideresponsefromlogfile"); }

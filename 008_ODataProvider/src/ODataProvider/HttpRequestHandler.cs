@@ -272,16 +272,16 @@ namespace ODataProvider {
 
         // A level of -1 disables client logging. Levels 3 and above also buffer request and
         // response bodies under "[Request: id]" and "[Response: id]" prefixes.
-        if (req.pe() > -1) {
+        if (req.GetVerbosity() > -1) {
             connectionId = req.i();
-            connection.xn("LogLevel=" + ToClientLogLevel(req.pe()));
+            connection.xn("LogLevel=" + ToClientLogLevel(req.GetVerbosity()));
             if (redactedNotice == null)
               redactedNotice = StringHelper.ToUtf8Bytes("Request may contain sensitive data and has been redacted.");
 
             hideRequestData = req.MD();
             hideResponseData = req.MS();
 
-            if (req.pe() >= 3) {
+            if (req.GetVerbosity() >= 3) {
                 requestLog = new ResponseLogBuffer();
                 responseLog = new ResponseLogBuffer();
 
@@ -467,8 +467,8 @@ namespace ODataProvider {
                     connection.xI(req.ec());
                     loaded = true;
                 } catch (Exception ex) {
-                    if (!StringHelper.GD(request.MY())) {
-                      Logger.V(request.MY()).a(4, "SSLServerCert File: " + StringHelper.GetMessage(ex));
+                    if (!StringHelper.GD(request.GetLogFile())) {
+                      Logger.V(request.GetLogFile()).a(4, "SSLServerCert File: " + StringHelper.GetMessage(ex));
                     }
                 }
             }
@@ -477,8 +477,8 @@ namespace ODataProvider {
               try {
                   connection.E(9, StringHelper.F(req.ec(), false), "", "*");
               } catch (Exception ex) {
-                  if (!StringHelper.GD(request.MY())) {
-                    Logger.V(request.MY()).a(4, "SSLServerCert Encoded: " + StringHelper.GetMessage(ex));
+                  if (!StringHelper.GD(request.GetLogFile())) {
+                    Logger.V(request.GetLogFile()).a(4, "SSLServerCert Encoded: " + StringHelper.GetMessage(ex));
                   }
               }
             }
@@ -487,8 +487,8 @@ namespace ODataProvider {
                 connection.xn("SSLServerCACerts=" +  StringHelper.F(req.ec(), false));
             }
             catch (Exception ex) {
-                if (!StringHelper.GD(request.MY())) {
-                    Logger.V(request.MY()).a(4, "SSLServerCACert: " + StringHelper.GetMessage(ex));
+                if (!StringHelper.GD(request.GetLogFile())) {
+                    Logger.V(request.GetLogFile()).a(4, "SSLServerCACert: " + StringHelper.GetMessage(ex));
                 }
             }
         }
@@ -615,12 +615,12 @@ namespace ODataProvider {
                 /*
                     * Log info at level 2: connection, request, and timing
                     */
-                if (!StringHelper.GD(request.MY())) {
+                if (!StringHelper.GD(request.GetLogFile())) {
                     if (!StringHelper.GD(connectionId)) {
-                        Logger.V(request.MY()).a(2, "[Connection: {0}]\t[Response: {1}] Request completed in {2} ms.", connectionId, requestId, "" + (end - start));
+                        Logger.V(request.GetLogFile()).a(2, "[Connection: {0}]\t[Response: {1}] Request completed in {2} ms.", connectionId, requestId, "" + (end - start));
                     }
                     else {
-                        Logger.V(request.MY()).a(2, "[Response: {0}] Request completed in {1} ms.", requestId, "" + (end - start));
+                        Logger.V(request.GetLogFile()).a(2, "[Response: {0}] Request completed in {1} ms.", requestId, "" + (end - start));
                     }
                 }
             }
@@ -800,13 +800,13 @@ namespace ODataProvider {
                          }
                          // The failure is logged here only if stage 0 never logged the request, so
                          // a request is logged at most once.
-                         if (!requestLogged && StringHelper.GD(request.MY()) == false) {
+                         if (!requestLogged && StringHelper.GD(request.GetLogFile()) == false) {
                              string url = RedactUrl(connection.f());
 
                              if (!StringHelper.GD(connectionId)) {
-                                 Logger.V(request.MY()).a(2, "[Connection: {0}]\t[Request: {1}] {2} {3}. Error: {4}", connectionId, requestId, connection.I().ToUpper(), url, StringHelper.GetMessage(ex));
+                                 Logger.V(request.GetLogFile()).a(2, "[Connection: {0}]\t[Request: {1}] {2} {3}. Error: {4}", connectionId, requestId, connection.I().ToUpper(), url, StringHelper.GetMessage(ex));
                              } else {
-                                 Logger.V(request.MY()).a(2, "[Request: {0}] {1} {2}. Error: {3}", requestId, connection.I().ToUpper(), url, StringHelper.GetMessage(ex));
+                                 Logger.V(request.GetLogFile()).a(2, "[Request: {0}] {1} {2}. Error: {3}", requestId, connection.I().ToUpper(), url, StringHelper.GetMessage(ex));
                              }
                          }
 
@@ -1658,7 +1658,7 @@ namespace ODataProvider {
             log.ByteCount += length;
         } else {
             if (log.ByteCount > 0) {
-                log.Flush(request.pe(), request.MY());
+                log.Flush(request.GetVerbosity(), request.GetLogFile());
             }
 
             log.ByteCount = 0;
@@ -1667,25 +1667,25 @@ namespace ODataProvider {
                 ArrayHelper.Copy(data, offset, log.Buffer, 0, length);
                 log.ByteCount += length;
             } else {
-                log.WriteBytes(request.pe(), request.MY(), data, offset, length);
+                log.WriteBytes(request.GetVerbosity(), request.GetLogFile(), data, offset, length);
             }
         }
     }
 
     // Logs the request or response headers and handles error status codes.
     void ProcessStage(int stage) {
-        if (!StringHelper.GD(request.MY())) {
+        if (!StringHelper.GD(request.GetLogFile())) {
             if (stage == 0) {
                 var url = RedactUrl(connection.f());
 
                 if (!StringHelper.GD(connectionId)) {
-                    Logger.V(request.MY()).a(2, "[Connection: {0}]\t[Request: {1}] {2} {3}", connectionId, requestId, connection.I().ToUpper(), url);
+                    Logger.V(request.GetLogFile()).a(2, "[Connection: {0}]\t[Request: {1}] {2} {3}", connectionId, requestId, connection.I().ToUpper(), url);
                 } else {
-                    Logger.V(request.MY()).a(2, "[Request: {0}] {1} {2}", requestId, connection.I().ToUpper(), url);
+                    Logger.V(request.GetLogFile()).a(2, "[Request: {0}] {1} {2}", requestId, connection.I().ToUpper(), url);
                 }
             }
 
-            if (request.pe() >= 3) {
+            if (request.GetVerbosity() >= 3) {
                 var text = new CamlStringBuilder();
 
                 if (stage == 0) {
@@ -1710,7 +1710,7 @@ namespace ODataProvider {
 
                     text.vQ(RedactUrl(StringHelper.bN(connection.xn("SentHeaders"))));
                     text.vQ("\r\n");
-                    Logger.V(request.MY()).a(request.pe(), text.ToString());
+                    Logger.V(request.GetLogFile()).a(request.GetVerbosity(), text.ToString());
                 } else {
                     if (!StringHelper.GD(connectionId)) {
                         text.vQ("[Connection: ").vQ(connectionId).vQ("]\t");
@@ -1718,7 +1718,7 @@ namespace ODataProvider {
                     text.vQ("[Response: ").vQ(requestId).vQ("]\r\n[HTTP Headers]\r\n");
                     text.vQ(connection.t()).vQ("\r\n").vQ(connection.x());
 
-                    Logger.V(request.MY()).a(request.pe(), text.ToString());
+                    Logger.V(request.GetLogFile()).a(request.GetVerbosity(), text.ToString());
                 }
             }
         }
@@ -1756,7 +1756,7 @@ namespace ODataProvider {
                 }
                 catch (CompileException ex)
                 {
-                  if (!StringHelper.GD(request.MY())) {
+                  if (!StringHelper.GD(request.GetLogFile())) {
                      AppendLog(responseLog, FormatError(ex));
                   }
                 }
@@ -1793,15 +1793,15 @@ namespace ODataProvider {
             }
         }
 
-        if (!StringHelper.GD(request.MY())) {
+        if (!StringHelper.GD(request.GetLogFile())) {
             if (stage == 0) {
                 // requestLog is created only when the level is 3 or higher, so that check must
                 // come before ByteCount is read.
-                if (request.pe() >= 3 && requestLog.ByteCount > 0) {
-                    requestLog.Flush(request.pe(), request.MY());
+                if (request.GetVerbosity() >= 3 && requestLog.ByteCount > 0) {
+                    requestLog.Flush(request.GetVerbosity(), request.GetLogFile());
                 }
             } else if (stage == 1) {
-                if (request.pe() >= 3) {
+                if (request.GetVerbosity() >= 3) {
                     // If no response body was logged, the header block is written here instead, so
                     // a body-less response still shows its headers at level 3.
                     if (responseLog.ByteCount == 0)
@@ -1809,18 +1809,18 @@ namespace ODataProvider {
                       var text = new CamlStringBuilder();
                       text.vQ("[Response: ").vQ(requestId).vQ("]\r\n[HTTP Headers]\r\n");
                       text.vQ(connection.t()).vQ("\r\n").vQ(connection.x());
-                      Logger.V(request.MY()).a(request.pe(), text.ToString());
+                      Logger.V(request.GetLogFile()).a(request.GetVerbosity(), text.ToString());
                     }
 
                     if (responseLog.ByteCount > 0) {
-                        responseLog.Flush(request.pe() , request.MY());
+                        responseLog.Flush(request.GetVerbosity() , request.GetLogFile());
                     }
                 }
 
                 if (!StringHelper.GD(connectionId)) {
-                    Logger.V(request.MY()).a(2, "[Connection: {0}]\t[Response: {1}] {2}, {3} Bytes Transferred", connectionId, requestId, connection.t(),  connection.xn("BytesTransferred"));
+                    Logger.V(request.GetLogFile()).a(2, "[Connection: {0}]\t[Response: {1}] {2}, {3} Bytes Transferred", connectionId, requestId, connection.t(),  connection.xn("BytesTransferred"));
                 } else {
-                    Logger.V(request.MY()).a(2, "[Response: {0}] {1}, {2} Bytes Transferred", requestId, connection.t(), connection.xn("BytesTransferred"));
+                    Logger.V(request.GetLogFile()).a(2, "[Response: {0}] {1}, {2} Bytes Transferred", requestId, connection.t(), connection.xn("BytesTransferred"));
                 }
             }
         }
@@ -1854,7 +1854,7 @@ namespace ODataProvider {
         /*
          * Log HTTP protocol data if LogLevel is 3 or greater
          */
-        if (StringHelper.GD(request.MY()) == false && request.pe() >= 3) {
+        if (StringHelper.GD(request.GetLogFile()) == false && request.GetVerbosity() >= 3) {
             // Request bodies are redacted only when redaction is on, and then they are buffered as
             // text. Response bodies are logged raw. Either direction can be hidden entirely.
             if (direction == 0 && (hideRequestData == null || hideRequestData.Value == false)) {
@@ -1884,8 +1884,8 @@ namespace ODataProvider {
     }
 
     void LogRedirect(String url, bool[] follow) {
-        if (StringHelper.GD(request.MY()) == false && request.pe() >= 2) {
-            Logger.V(request.MY()).a(2, "[Connection: {0}]\t[Request: {1}] Redirecting to {2}", connectionId, requestId, url);
+        if (StringHelper.GD(request.GetLogFile()) == false && request.GetVerbosity() >= 2) {
+            Logger.V(request.GetLogFile()).a(2, "[Connection: {0}]\t[Request: {1}] Redirecting to {2}", connectionId, requestId, url);
         }
     }
 
@@ -2525,7 +2525,7 @@ namespace ODataProvider {
       // filter leave the previous decision unchanged.
       if (!accept[0]) {
         try {
-          accept[0] = CertificateFilter.AcceptsCertificate(request.ec(), request.MY(), data, accept[0]);
+          accept[0] = CertificateFilter.AcceptsCertificate(request.ec(), request.GetLogFile(), data, accept[0]);
         } catch (Exception) {
         }
       }
@@ -2543,12 +2543,12 @@ namespace ODataProvider {
     }
 
     void HandleAuthentication(int level, string message, string kind) {
-      if (!StringHelper.GD(request.MY())) {
+      if (!StringHelper.GD(request.GetLogFile())) {
         if (kind != null && TextHelper.EqualsIgnoreCase(kind, "Kerberos")) {
           if (!StringHelper.GD(connectionId)) {
-            Logger.V(request.MY()).a(ToLoggerLogLevel(level), "[Connection: {0}]\t{1}", connectionId, message);
+            Logger.V(request.GetLogFile()).a(ToLoggerLogLevel(level), "[Connection: {0}]\t{1}", connectionId, message);
           } else {
-            Logger.V(request.MY()).a(ToLoggerLogLevel(level), message);
+            Logger.V(request.GetLogFile()).a(ToLoggerLogLevel(level), message);
           }
         }
       }
