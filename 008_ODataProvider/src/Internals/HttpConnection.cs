@@ -168,7 +168,7 @@ namespace ODataProvider
 		public string Mn() { return Get("httptestfile"); }
 		public bool Mh() { return GetBool("httptestfilekeeplines"); }
 		/// <summary>The recording of requests into a test file; no setting starts one.</summary>
-		public RequestRecording Mz() { return null; }
+		public RequestRecording GetRecording() { return null; }
 
 		public string h() { return Get("charset"); }
 		public int eT() { return GetInt("timeout", 60); }

@@ -1769,23 +1769,23 @@ namespace ODataProvider {
     }
 
     void ProcessCompletion(int stage) {
-        if (request.Mz() != null) {
+        if (request.GetRecording() != null) {
             if (stage == 1) {
                 string sentHeaders = connection.xn("SentHeaders");
                 string receivedHeaders = connection.x();
-                if (!request.Mz().afz.Equals("\r\n")) {
-                    sentHeaders = StringHelper.Replace(sentHeaders, "\r\n", request.Mz().afz);
-                    receivedHeaders = StringHelper.Replace(receivedHeaders, "\r\n", request.Mz().afz);
+                if (!request.GetRecording().afz.Equals("\r\n")) {
+                    sentHeaders = StringHelper.Replace(sentHeaders, "\r\n", request.GetRecording().afz);
+                    receivedHeaders = StringHelper.Replace(receivedHeaders, "\r\n", request.GetRecording().afz);
                 }
 
-                request.Mz().G = sentHeaders.Trim();
-                request.Mz().b = receivedHeaders.Trim();
+                request.GetRecording().G = sentHeaders.Trim();
+                request.GetRecording().b = receivedHeaders.Trim();
               try {
-                if (request.Mz().a) {
-                   request.Mz().o = StringHelper.ToBase64(connection.R());
+                if (request.GetRecording().a) {
+                   request.GetRecording().o = StringHelper.ToBase64(connection.R());
                 }
                 else {
-                  request.Mz().o = StringHelper.UP(connection.R(), charset);
+                  request.GetRecording().o = StringHelper.UP(connection.R(), charset);
                 }
                } catch (CompileException) {}
 
@@ -1840,11 +1840,11 @@ namespace ODataProvider {
 
         // The inner test repeats the outer one. Only response bytes (direction 1) are recorded,
         // and recording errors are swallowed so they never fail the request.
-        if (request.Mz() != null && direction == 1) {
+        if (request.GetRecording() != null && direction == 1) {
             // Record the response bytes.
             if (direction == 1) {
                 try {
-                    request.Mz().c.r(data, offset, length);
+                    request.GetRecording().c.r(data, offset, length);
                 }
                 catch (CompileException)
                 {}
@@ -1894,21 +1894,21 @@ namespace ODataProvider {
      */
     void RecordValidationEntry() {
         CamlStringBuilder entry = new CamlStringBuilder();
-        int start = request.Mz().t;
+        int start = request.GetRecording().t;
         int end = start;
         var body = new CamlStringBuilder();
 
-        if (request.Mz().Y) {
+        if (request.GetRecording().Y) {
             entry.vQ( "ValidateHTTPMethod=" + connection.I().ToUpper());
         }
 
         int count = 0;
-        if (request.Mz().S && !(hideRequestData != null && hideRequestData.Value == true)) {
+        if (request.GetRecording().S && !(hideRequestData != null && hideRequestData.Value == true)) {
             //requestHeaders=232,342
             start += 2;
             // The line count is taken with the same separator that is written, so the recorded
             // ranges match the file as written.
-            count = StringHelper.sZ(request.Mz().G, request.Mz().afz).Length;
+            count = StringHelper.sZ(request.GetRecording().G, request.GetRecording().afz).Length;
             if (entry.X() > 0) {
                 entry.vQ( " | ");
             }
@@ -1918,15 +1918,15 @@ namespace ODataProvider {
                   );
             start = end;
 
-            body.vQ(request.Mz().G).vQ(request.Mz().afz);
+            body.vQ(request.GetRecording().G).vQ(request.GetRecording().afz);
             AppendLineBreak(body);
         }
 
-        if (request.Mz().n &&
-            !StringHelper.GD(request.Mz().o) &&
+        if (request.GetRecording().n &&
+            !StringHelper.GD(request.GetRecording().o) &&
             (hideRequestData == null || hideRequestData.Value == false)) {
             start += 2;
-            count = StringHelper.sZ(request.Mz().o, request.Mz().afz).Length;
+            count = StringHelper.sZ(request.GetRecording().o, request.GetRecording().afz).Length;
             if (entry.X() > 0) {
                 entry.vQ( " | ");
             }
@@ -1935,7 +1935,7 @@ namespace ODataProvider {
             start = end;
 
             string requestType = "TEXT";
-            string requestBody = request.Mz().o.Trim();
+            string requestBody = request.GetRecording().o.Trim();
             if (requestBody.StartsWith("<")) {
                 requestType = "XML";
             } else if (requestBody.StartsWith("{") || requestBody.StartsWith("[")) {
@@ -1943,14 +1943,14 @@ namespace ODataProvider {
             }
 
             entry.vQ( " | ").vQ("ValidateRequest=").vQ(requestType);
-            if (request.Mz().a) {
+            if (request.GetRecording().a) {
                 if (entry.X() > 0) {
                     entry.vQ( " | ");
                 }
                 entry.vQ("EncodeRequest");
             }
 
-            body.vQ(requestBody.Trim()).vQ(request.Mz().afz);
+            body.vQ(requestBody.Trim()).vQ(request.GetRecording().afz);
             AppendLineBreak(body);
         } else {
             // This tests for more than 1 character, not more than 0, unlike the other separators.
@@ -1960,7 +1960,7 @@ namespace ODataProvider {
             entry.vQ( "RequestLines=-1,-1");
         }
 
-        if (request.Mz().O) {
+        if (request.GetRecording().O) {
             string[] statusParts = StringHelper.je(connection.t(), true, " ");
             if (statusParts.Length >= 2) {
                 if (entry.X() > 0) {
@@ -1970,11 +1970,11 @@ namespace ODataProvider {
             }
         }
 
-        if (request.Mz().p &&
+        if (request.GetRecording().p &&
             !(hideResponseData != null && hideResponseData.Value == true)) {
             //response=232,342
             start += 2;
-            count = StringHelper.sZ(request.Mz().b, request.Mz().afz).Length;
+            count = StringHelper.sZ(request.GetRecording().b, request.GetRecording().afz).Length;
             if (entry.X() > 0) {
                 entry.vQ( " | ");
             }
@@ -1984,24 +1984,24 @@ namespace ODataProvider {
                   );
             start = end;
 
-            body.vQ(request.Mz().b).vQ(request.Mz().afz);
+            body.vQ(request.GetRecording().b).vQ(request.GetRecording().afz);
             AppendLineBreak(body);
         }
 
-        if (request.Mz().W &&
+        if (request.GetRecording().W &&
             (hideResponseData == null || hideResponseData.Value == false)) {
             string responseBody = "";
-            if (request.Mz().u) {
+            if (request.GetRecording().u) {
               try {
-                responseBody = StringHelper.ToBase64(request.Mz().c.h());
+                responseBody = StringHelper.ToBase64(request.GetRecording().c.h());
               }
               catch (CompileException) {
               }
             } else {
-                responseBody = StringHelper.Wq(request.Mz().c.h());
+                responseBody = StringHelper.Wq(request.GetRecording().c.h());
             }
 
-            if (request.Mz().u) {
+            if (request.GetRecording().u) {
                 if (entry.X() > 0) {
                     entry.vQ( " | ");
                 }
@@ -2014,7 +2014,7 @@ namespace ODataProvider {
                 // matches the lines written.
                 responseBody = StringHelper.Replace(responseBody, "\r\n", "\n");
                 responseBody = StringHelper.Replace(responseBody, "\n", "\r\n");
-                count = StringHelper.sZ(responseBody, request.Mz().afz).Length;
+                count = StringHelper.sZ(responseBody, request.GetRecording().afz).Length;
                 if (entry.X() > 0) {
                     entry.vQ( " | ");
                 }
@@ -2022,7 +2022,7 @@ namespace ODataProvider {
                 entry.vQ( "ResponseLines=" + start + "," +
                           end
                       );
-                body.vQ(responseBody.Trim()).vQ (request.Mz().afz);
+                body.vQ(responseBody.Trim()).vQ (request.GetRecording().afz);
                 AppendLineBreak(body);
             } else { // No response specified, nothing to validate.
                 if (entry.X() > 0) {
@@ -2032,21 +2032,21 @@ namespace ODataProvider {
             }
         }
 
-        if (request.Mz().g) {
+        if (request.GetRecording().g) {
             if (entry.X() > 0) {
                 entry.vQ( " | ");
             }
             entry.vQ("IgnoreOrder");
         }
 
-        if (request.Mz().D) {
+        if (request.GetRecording().D) {
             if (entry.X() > 0) {
                 entry.vQ( " | ");
             }
             entry.vQ("CaseInsensitive");
         }
 
-        if (request.Mz().B) {
+        if (request.GetRecording().B) {
             if (entry.X() > 0) {
                 entry.vQ( " | ");
             }
@@ -2059,20 +2059,20 @@ namespace ODataProvider {
         // Every entry ends with NextData, so the chain used on replay links each entry to the
         // next.
         entry.vQ("NextData=").vQ((end+3));
-        entry.vQ(request.Mz().afz);
+        entry.vQ(request.GetRecording().afz);
         //Write out the info
         try {
-            StringHelper.i(entry.ToString(), request.Mz().m, true);
-            StringHelper.i(body.ToString(), request.Mz().m, true);
+            StringHelper.i(entry.ToString(), request.GetRecording().m, true);
+            StringHelper.i(body.ToString(), request.GetRecording().m, true);
             // The next entry offset advances only if both writes succeed. A failed write leaves it
             // unchanged.
-            request.Mz().t = end+3;
+            request.GetRecording().t = end+3;
         } catch (CompileException) {
         }
     }
 
     void AppendLineBreak(CamlStringBuilder text) {
-        text.vQ(request.Mz().afz);
+        text.vQ(request.GetRecording().afz);
     }
 
     /**
