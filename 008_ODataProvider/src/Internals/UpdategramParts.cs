@@ -244,8 +244,8 @@ namespace ODataProvider
 	/// The arguments of an operation: its inputs (variables) by name, the item it fills and pushes
 	/// as rows of its result, the values it shares with the operations it calls (connection,
 	/// query ...), and the calls of other operations. This class keeps them itself; the script
-	/// runtime's BusItemCaller keeps them in its ExecutionContext (and overrides the readable
-	/// members, which the short names stand for).
+	/// runtime's BusItemCaller keeps them in its ExecutionContext (and overrides the virtual
+	/// members).
 	/// </summary>
 	internal partial class CommandArguments
 	{
