@@ -133,7 +133,7 @@ namespace GoogleCalendarProvider
 				return;
 			}
 
-			if (StringUtil.md(transactionId))
+			if (StringUtil.IsNullOrEmpty(transactionId))
 			{
 				if ((this.dataAccess == null) && (bulkTransfer == null))
 				{
@@ -242,7 +242,7 @@ namespace GoogleCalendarProvider
 			{
 				CacheSourceOptions cOptions = E.FW();
 
-				if (StringUtil.md(cOptions.bqf))
+				if (StringUtil.IsNullOrEmpty(cOptions.bqf))
 				{
 					cOptions.bqf = "cdata_cache_temporary_table";
 				}
@@ -334,7 +334,7 @@ namespace GoogleCalendarProvider
 				this.Options.G = null;
 				this.Options.v = !cOptions.h;
 				this.Options.bpn = cOptions.bpt;
-				this.Options.b = StringUtil.md(cacheStatement.GetTransactionId());
+				this.Options.b = StringUtil.IsNullOrEmpty(cacheStatement.GetTransactionId());
 				this.Options.h = (cOptions.b ? 0 : 1);
 				this.Options.g = cOptions.bqe;
 				this.Options.bpo = true;
@@ -358,7 +358,7 @@ namespace GoogleCalendarProvider
 
 		private IResultSet OpenTransaction(String transactionId)
 		{
-			if (StringUtil.md(transactionId))
+			if (StringUtil.IsNullOrEmpty(transactionId))
 			{
 				throw ErrorFactory.T("ExecutionException", "Transaction Id was missing.");
 			}
@@ -389,7 +389,7 @@ namespace GoogleCalendarProvider
 
 		private IResultSet CommitTransaction(String transactionId) 
 		{
-			if (StringUtil.md(transactionId))
+			if (StringUtil.IsNullOrEmpty(transactionId))
 			{
 				throw ErrorFactory.T("ExecutionException", "Transaction Id was missing.");
 			}
@@ -421,7 +421,7 @@ namespace GoogleCalendarProvider
 
 		private IResultSet RollbackTransaction(String transactionId) 
 		{
-			if (StringUtil.md(transactionId))
+			if (StringUtil.IsNullOrEmpty(transactionId))
 			{
 				throw ErrorFactory.T("ExecutionException", "Transaction Id was missing.");
 			}
@@ -451,7 +451,7 @@ namespace GoogleCalendarProvider
 		}
 
 		private IResultSet Rename(SqlTable ORIGINAL_TABLE, string NEW_NAME){
-			if (ORIGINAL_TABLE == null || StringUtil.md (ORIGINAL_TABLE.GetName ()) || StringUtil.md (NEW_NAME)) {
+			if (ORIGINAL_TABLE == null || StringUtil.IsNullOrEmpty (ORIGINAL_TABLE.GetName ()) || StringUtil.IsNullOrEmpty (NEW_NAME)) {
 				throw new Exception ("Cannot rename table without original name and new name");
 			}
 
@@ -651,7 +651,7 @@ namespace GoogleCalendarProvider
 
 		private String BeginSequenceId()
 		{
-			if (StringUtil.md (Options.G)) {
+			if (StringUtil.IsNullOrEmpty (Options.G)) {
 				String tempTableName = TransactionHelper.B(this, DateValue.p());
 				TransactionHelper.U(tempTableName, true);
 				Options.G = tempTableName;
@@ -663,7 +663,7 @@ namespace GoogleCalendarProvider
 
 		private void EndSequenceId(String tempTableName)
 		{
-			if (!StringUtil.md(tempTableName))
+			if (!StringUtil.IsNullOrEmpty(tempTableName))
 			{
 				TransactionHelper.H(tempTableName);
 			}
@@ -710,7 +710,7 @@ namespace GoogleCalendarProvider
 
 		private static IDataAccess GetActiveTransaction(String transactionId)
 		{
-			if (StringUtil.md(transactionId))
+			if (StringUtil.IsNullOrEmpty(transactionId))
 			{
 				return null;
 			}
@@ -776,7 +776,7 @@ namespace GoogleCalendarProvider
 						}
 					}
 
-					if (!(StringUtil.md(pattern)))
+					if (!(StringUtil.IsNullOrEmpty(pattern)))
 					{
 						aatransform.SetIdentifierPattern(pattern);
 					}
@@ -1080,7 +1080,7 @@ namespace GoogleCalendarProvider
 		{
 			Boolean needTransformMeta = this.maxLength > 0 || this.normalizeColumnNames;
 
-			Boolean needTransformColumnName = !StringUtil.md(this.identifierPattern);
+			Boolean needTransformColumnName = !StringUtil.IsNullOrEmpty(this.identifierPattern);
 
 			if (needTransformMeta || needTransformColumnName)
 			{

@@ -49,7 +49,7 @@ namespace GoogleCalendarProvider {
 			bool flag;
 			do {
 				string url = "https://www.googleapis.com/calendar/v3/users/me/calendarList";
-				bool flag3 = !ConnectionStringUtil.md(this.nextPageToken);
+				bool flag3 = !ConnectionStringUtil.IsNullOrEmpty(this.nextPageToken);
 				if (flag3) {
 					string[] array = ConnectionStringUtil.Ip(this.nextPageToken, "|");
 					this.dqz.st("resultsSoFar", array[0]);
@@ -57,7 +57,7 @@ namespace GoogleCalendarProvider {
 				}
 				this.dqz.st("url", url);
 				this.b.lA(new PagedRequestExecutor(), this.dqz, this);
-				flag = !ConnectionStringUtil.md(this.nextPageToken);
+				flag = !ConnectionStringUtil.IsNullOrEmpty(this.nextPageToken);
 				flag2 = flag;
 			}
 			while (flag2);

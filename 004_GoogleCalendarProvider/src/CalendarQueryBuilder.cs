@@ -71,7 +71,7 @@ namespace GoogleCalendarProvider {
 				if (!flag2) {
 					bool flag3 = columnInfo.GetDataType() != 5 && columnInfo.GetDataType() != 17 && columnInfo.GetDataType() != 6;
 					if (!flag3) {
-						bool flag4 = ConnectionStringUtil.md(value) || ConnectionStringUtil.WJ(value, "null");
+						bool flag4 = ConnectionStringUtil.IsNullOrEmpty(value) || ConnectionStringUtil.WJ(value, "null");
 						if (!flag4) {
 							this.timeStamp = TimeStamp.v(value, false, true);
 							value = this.timeStamp.sd(columnInfo.GetDataType() == 5 ? "yyyy-MM-dd" : "");
@@ -129,7 +129,7 @@ namespace GoogleCalendarProvider {
 							if (flag4) {
 								text += "updated";
 							}
-							bool flag5 = !ConnectionStringUtil.md(text);
+							bool flag5 = !ConnectionStringUtil.IsNullOrEmpty(text);
 							if (flag5) {
 								this.parameters.Add(new QueryParam("orderBy", text));
 							}
@@ -161,7 +161,7 @@ namespace GoogleCalendarProvider {
 					    ColumnSchema criteriaValue = new ColumnSchema();
 					    bool flag5 = QueryHelper.AppendCriteria(sqlCriteria, column, criteriaValue, this.columnMap, @operator, "other:internalncolumname");
 					    if (flag5) {
-							bool flag6 = !ConnectionStringUtil.md(criteriaValue.ColumnName);
+							bool flag6 = !ConnectionStringUtil.IsNullOrEmpty(criteriaValue.ColumnName);
 							if (flag6) {
 							    var dataType = column.ColumnDetails.GetDataType();
 								bool flag7 = dataType == 6 || dataType == 5;
@@ -222,7 +222,7 @@ namespace GoogleCalendarProvider {
 			string tableName = this.tableInfo.GetTableName();
 			string extraInfo = this.tableInfo.GetExtraInfo("calendarid");
 			string[] result;
-			bool flag = ConnectionStringUtil.md(extraInfo);
+			bool flag = ConnectionStringUtil.IsNullOrEmpty(extraInfo);
 			if (!flag) {
 				result = new string[]{ (!this.hasKeyFilter) ? ("/calendars/" + ConnectionStringUtil.mr(extraInfo) + "/events") : ("/calendars/" + ConnectionStringUtil.mr(extraInfo) + "/events/{id}") };
 			}

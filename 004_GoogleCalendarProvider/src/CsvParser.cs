@@ -36,8 +36,8 @@ namespace GoogleCalendarProvider
         public CsvParser(RecordSink sink, string delimiter, bool trim, char separator)
         {
             // Process indexes Delimiter[0], so the delimiter kept here needs at least one char. A
-            // comma is used when md returns true.
-            bool hasDelimiter = !ConnectionStringUtil.md(delimiter);
+            // comma is used when IsNullOrEmpty returns true.
+            bool hasDelimiter = !ConnectionStringUtil.IsNullOrEmpty(delimiter);
             if (!hasDelimiter)
             {
                 delimiter = ",";

@@ -10,11 +10,11 @@ namespace GoogleCalendarProvider {
         {
 			base.v(context, EvdeFen.Sql.StatementType.INSERT);
 			this.dqz.st("alldayevent", context.dC("AllDayEvent"));
-			this.dqz.st("hasDates", "" + (!ConnectionStringUtil.md(context.dC("StartDate")) && !ConnectionStringUtil.md(context.dC("EndDate"))));
+			this.dqz.st("hasDates", "" + (!ConnectionStringUtil.IsNullOrEmpty(context.dC("StartDate")) && !ConnectionStringUtil.IsNullOrEmpty(context.dC("EndDate"))));
 			this.dqz.st("postdata", this.Q(this.dra.BuildColumnValues(this.F.GetStatement().GetColumns())));
 			this.dqz.st("url", "https://www.googleapis.com/calendar/v3" + this.dra.BuildQueryString());
 			this.dqz.st("requesttype", "POST");
-			bool flag = !ConnectionStringUtil.md(this.dqz.bb("repeatElementXPath"));
+			bool flag = !ConnectionStringUtil.IsNullOrEmpty(this.dqz.bb("repeatElementXPath"));
 			if (!flag) {
 				this.dqz.st("repeatElementXPath", "/json");
 			}

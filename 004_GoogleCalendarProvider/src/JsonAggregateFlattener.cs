@@ -159,7 +159,7 @@ namespace GoogleCalendarProvider
 							rowState.w();
 						}
 					}
-					else if (ConnectionStringUtil.md(txt) || (ait.B() != 0 && ait.B() != 1))
+					else if (ConnectionStringUtil.IsNullOrEmpty(txt) || (ait.B() != 0 && ait.B() != 1))
 					{
 						if (!rowState.r())
 						{
@@ -194,7 +194,7 @@ namespace GoogleCalendarProvider
 			
 			// While a key is pending only positional element keys are written; everything else
 			// waits for the gathered value.
-			if (KeyPending && ConnectionStringUtil.md(txt))
+			if (KeyPending && ConnectionStringUtil.IsNullOrEmpty(txt))
 			{
 				if (this.IsArrayElement)
 				{

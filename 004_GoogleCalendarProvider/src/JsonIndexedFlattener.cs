@@ -114,11 +114,11 @@ namespace GoogleCalendarProvider
 				base.OnEndValue(txt);
 				// Only closing tokens pop; a closed scalar never pushed a segment, so popping it
 				// would cut the parent path.
-				if (!ConnectionStringUtil.md(txt)) Pop();
+				if (!ConnectionStringUtil.IsNullOrEmpty(txt)) Pop();
 
 				// A row that closes at exactly the row path counts as a whole row, so the counters
 				// advance once for it.
-				if (this.FlattenArrays && aio.p() && ConnectionStringUtil.md(txt) && O.J() == aio.w().Length) FlushCounters(false);
+				if (this.FlattenArrays && aio.p() && ConnectionStringUtil.IsNullOrEmpty(txt) && O.J() == aio.w().Length) FlushCounters(false);
 			}
 			catch (System.Exception exc)
 			{
@@ -136,7 +136,7 @@ namespace GoogleCalendarProvider
 			string c;
 			string i;
 
-			if (this.IsArrayElement && ConnectionStringUtil.md(txt))
+			if (this.IsArrayElement && ConnectionStringUtil.IsNullOrEmpty(txt))
 			{
 				l = ait.u() - 1;
 				s = aiu.v(this.PathBuilder) + "[" + ait.x(l) + "]";
@@ -191,7 +191,7 @@ namespace GoogleCalendarProvider
 
 				// Mode 2 with a root prefix drops rows whose key column is missing or empty;
 				// keyColumn below zero means it has not been located yet.
-				if (FlattenMode == 2 && !ConnectionStringUtil.md(rootPrefix) && (keyColumn < 0 || ConnectionStringUtil.md(d.bb(keyColumn))))
+				if (FlattenMode == 2 && !ConnectionStringUtil.IsNullOrEmpty(rootPrefix) && (keyColumn < 0 || ConnectionStringUtil.IsNullOrEmpty(d.bb(keyColumn))))
 					continue;
 
 				// With no downstream consumer the row is finished locally, otherwise it is handed
@@ -267,7 +267,7 @@ namespace GoogleCalendarProvider
 				if (len == prefixLength) counters[0]++;
 				else if (value.Length + (entireRow ? 2 : 0) == aio.w().Length)
 				{
-					if (!ConnectionStringUtil.md(rootPrefix))
+					if (!ConnectionStringUtil.IsNullOrEmpty(rootPrefix))
 					{
 						cName1 = value.ToString() + "/" + rootPrefix + KeySuffix;
 						if (w.ContainsKey(cName1)) aio.v(cName1, (string)w.M(cName1), ConnectionStringUtil.ms(counters[0]));
@@ -300,7 +300,7 @@ namespace GoogleCalendarProvider
 
 					if (aio.w().Equals(id2))
 					{
-						if (!ConnectionStringUtil.md(rootPrefix))
+						if (!ConnectionStringUtil.IsNullOrEmpty(rootPrefix))
 						{
 							cName1 = aio.w() + "/" + rootPrefix + KeySuffix;
 							if (w.ContainsKey(cName1)) aio.v(cName1, (string)w.M(cName1), ConnectionStringUtil.ms(counters[0]));

@@ -141,7 +141,7 @@ namespace GoogleCalendarProvider
 
             try
             {
-                profile = ConnectionStringUtil.md(txt);
+                profile = ConnectionStringUtil.IsNullOrEmpty(txt);
 
                 if (!KeyStack.e()) // object not completed?
                 {
@@ -212,7 +212,7 @@ namespace GoogleCalendarProvider
 
             s = aiu.v(O);
             if (!base.g &&
-                !ConnectionStringUtil.md(aim) &&
+                !ConnectionStringUtil.IsNullOrEmpty(aim) &&
                 aim.Equals(s))
             {
                 this.S = b;

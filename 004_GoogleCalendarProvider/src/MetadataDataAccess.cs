@@ -213,10 +213,10 @@ namespace GoogleCalendarProvider
             KeyedRows<string, ColumnInfoCollection> tableColumns = new KeyedRows<string, ColumnInfoCollection>();
             // Column references can only be resolved when the query names a table. The visitor is
             // then run over the SELECT, so later steps see names that are already resolved.
-            if (table != null && !ConnectionStringUtil.md(table.GetName()))
+            if (table != null && !ConnectionStringUtil.IsNullOrEmpty(table.GetName()))
             {
                 EvdeFen.Sql.ColumnInfo[] columns = GetColumns(table.GetCatalog(), table.GetSchema(), table.GetName());
-                if (!ConnectionStringUtil.md(select.GetTableName()))
+                if (!ConnectionStringUtil.IsNullOrEmpty(select.GetTableName()))
                 {
                     // Keyed by the lower-cased table name, which is the form the resolver and
                     // visitor look it up by.
@@ -674,7 +674,7 @@ namespace GoogleCalendarProvider
                             HttpHeaderSet result = enumerator.Current;
                             HttpHeaderSet row = RowFactory.CreateRow();
                             // When no key column is found, the row's Id field is used.
-                            row.st("Id", result.bb(ConnectionStringUtil.md(keyColumn) ? "Id" : keyColumn));
+                            row.st("Id", result.bb(ConnectionStringUtil.IsNullOrEmpty(keyColumn) ? "Id" : keyColumn));
                             row.st("Batch", batch);
                             row.st("Operation", operation);
                             // A row counts as failed unless Success reads as true. A failure with
@@ -684,9 +684,9 @@ namespace GoogleCalendarProvider
                             {
                                 string message = result.bb("ErrorMessage");
                                 string statusCode = result.bb("ErrorStatusCode");
-                                if (!ConnectionStringUtil.md(message))
+                                if (!ConnectionStringUtil.IsNullOrEmpty(message))
                                 {
-                                    String text = ConnectionStringUtil.md(statusCode) ? "FAILED" : statusCode + ":" + message;
+                                    String text = ConnectionStringUtil.IsNullOrEmpty(statusCode) ? "FAILED" : statusCode + ":" + message;
                                     row.st("Message", text);
                                 }
                             }
@@ -720,7 +720,7 @@ namespace GoogleCalendarProvider
                         int messageIndex = metadata.FindColumnIndex("ErrorMessage", null);
                         // -1 marks that no key column is known. Id is then left unset on every
                         // row.
-                        int keyIndex = ConnectionStringUtil.md(keyColumn) ? -1 : metadata.FindColumnIndex(keyColumn, null);
+                        int keyIndex = ConnectionStringUtil.IsNullOrEmpty(keyColumn) ? -1 : metadata.FindColumnIndex(keyColumn, null);
                         while (resultSet.Next())
                         {
                             HttpHeaderSet row = RowFactory.CreateRow();
@@ -737,9 +737,9 @@ namespace GoogleCalendarProvider
                             {
                                 string message = (string) resultSet.GetValue(messageIndex, 16);
                                 string statusCode = (string) resultSet.GetValue(statusCodeIndex, 16);
-                                if (!ConnectionStringUtil.md(message))
+                                if (!ConnectionStringUtil.IsNullOrEmpty(message))
                                 {
-                                    String text = ConnectionStringUtil.md(statusCode) ? "FAILED" : statusCode + ":" + message;
+                                    String text = ConnectionStringUtil.IsNullOrEmpty(statusCode) ? "FAILED" : statusCode + ":" + message;
                                     row.st("Message", text);
                                 }
                             }
@@ -1047,7 +1047,7 @@ namespace GoogleCalendarProvider
 
                 // An empty name from the type extension falls back to the generic name for the
                 // type code.
-                if (ConnectionStringUtil.md(dataTypeName))
+                if (ConnectionStringUtil.IsNullOrEmpty(dataTypeName))
                 {
                     dataTypeName = DataTypeNames.GetName(dataType);
                 }
@@ -1210,7 +1210,7 @@ namespace GoogleCalendarProvider
                 procedures.p(5, procedurePattern, "ProcedureName");
             }
 
-            if (!ConnectionStringUtil.md(procedureType))
+            if (!ConnectionStringUtil.IsNullOrEmpty(procedureType))
             {
                 procedures.p(5, procedureType, "ProcedureType");
             }
@@ -1251,7 +1251,7 @@ namespace GoogleCalendarProvider
                 procedureParameters.p(5, columnPattern, "ColumnName");
             }
 
-            if (!ConnectionStringUtil.md(parameterName))
+            if (!ConnectionStringUtil.IsNullOrEmpty(parameterName))
             {
                 procedureParameters.p(5, parameterName, "ColumnName");
             }
@@ -1305,7 +1305,7 @@ namespace GoogleCalendarProvider
         {
             SimpleList<HttpHeaderSet> rows = new SimpleList<HttpHeaderSet>();
             EvdeFen.Sql.SqlReplicateStatement replicate = null;
-            if (!ConnectionStringUtil.md(replicateQuery))
+            if (!ConnectionStringUtil.IsNullOrEmpty(replicateQuery))
             {
                 replicate = EvdeFen.Sql.SqlParser.Parse(replicateQuery).GetReplicate();
             }
@@ -2004,7 +2004,7 @@ namespace GoogleCalendarProvider
                         throw new KeywordException("ParseReference", MessageFormatter.Format("CustomizedSysTableOrViewColumns value is invalid.", new Object[0]));
                     }
 
-                    if (!(ConnectionStringUtil.md(columnName) || ConnectionStringUtil.md(extraInfoKey)))
+                    if (!(ConnectionStringUtil.IsNullOrEmpty(columnName) || ConnectionStringUtil.IsNullOrEmpty(extraInfoKey)))
                     {
                         mappings.Add(new ExtraColumnMapping(columnName, extraInfoKey));
                     }
@@ -2060,7 +2060,7 @@ namespace GoogleCalendarProvider
                 row.st("IsKey", "true");
                 row.st("IsForeignKey", "false");
                 string primaryKeyName = key.GetExtraInfo("PrimaryKeyName");
-                if (!ConnectionStringUtil.md(primaryKeyName))
+                if (!ConnectionStringUtil.IsNullOrEmpty(primaryKeyName))
                 {
                     row.st("PrimaryKeyName", primaryKeyName);
                 }
@@ -2350,7 +2350,7 @@ namespace GoogleCalendarProvider
         {
             // An empty setting reports a fixed default list. Otherwise each name is trimmed and
             // upper-cased, so " concat, left" becomes "CONCAT,LEFT".
-            if (ConnectionStringUtil.md(functions))
+            if (ConnectionStringUtil.IsNullOrEmpty(functions))
             {
                 return "ASCII,CHAR,CONCAT,LEFT,LTRIM,REPLACE,RIGHT,RTRIM,SOUNDEX,SPACE,SUBSTRING";
             }
@@ -2372,7 +2372,7 @@ namespace GoogleCalendarProvider
 
         private static string FormatNumericFunctions(string functions)
         {
-            if (ConnectionStringUtil.md(functions))
+            if (ConnectionStringUtil.IsNullOrEmpty(functions))
             {
                 return "ABS,ACOS,ASIN,ATAN,CEILING,COS,COT,DEGREES,EXP,FLOOR,LOG,LOG10,PI,POWER,RADIANS,RAND,ROUND,SIGN,SIN,SQRT,TAN";
             }
@@ -2394,7 +2394,7 @@ namespace GoogleCalendarProvider
 
         private static string FormatTimeDateFunctions(string functions)
         {
-            if (ConnectionStringUtil.md(functions))
+            if (ConnectionStringUtil.IsNullOrEmpty(functions))
             {
                 return "CURRENT_DATE,CURRENT_TIMESTAMP,MONTH,YEAR";
             }
@@ -2442,7 +2442,7 @@ namespace GoogleCalendarProvider
 
         private static string GetIsUpdateable(EvdeFen.Sql.TableInfo info, string tableType)
         {
-            if (ConnectionStringUtil.md(tableType))
+            if (ConnectionStringUtil.IsNullOrEmpty(tableType))
             {
                 tableType = info.GetTableType();
             }

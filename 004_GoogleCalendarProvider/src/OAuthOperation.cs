@@ -4,22 +4,22 @@ namespace GoogleCalendarProvider {
 	internal class OAuthOperation : OperationBase, Document, IResultHandler {
 		public void HandleRecord(HttpHeaderSet record)
         {
-			bool flag = !ConnectionStringUtil.md(record.bb("authtoken"));
+			bool flag = !ConnectionStringUtil.IsNullOrEmpty(record.bb("authtoken"));
 			if (flag) {
 				record.st("OAuthAccessToken", record.bb("authtoken"));
 				record.bO("ggl:authtoken");
 			}
-			flag = !ConnectionStringUtil.md(record.bb("refresh_token"));
+			flag = !ConnectionStringUtil.IsNullOrEmpty(record.bb("refresh_token"));
 			if (flag) {
 				record.st("OAuthRefreshToken", record.bb("refresh_token"));
 				record.bO("ggl:refresh_token");
 			}
-			flag = !ConnectionStringUtil.md(record.bb("expires_in"));
+			flag = !ConnectionStringUtil.IsNullOrEmpty(record.bb("expires_in"));
 			if (flag) {
 				record.st("ExpiresIn", record.bb("expires_in"));
 				record.bO("ggl:expires_in");
 			}
-			flag = !ConnectionStringUtil.md(record.bb("url"));
+			flag = !ConnectionStringUtil.IsNullOrEmpty(record.bb("url"));
 			if (flag) {
 				record.st("URL", record.bb("url"));
 				record.bO("ggl:url");
@@ -65,31 +65,31 @@ namespace GoogleCalendarProvider {
 		}
 		private void ApplyAuthSettings(HttpHeaderSet settings)
         {
-			bool flag = !ConnectionStringUtil.md(settings.bb("AuthMode"));
+			bool flag = !ConnectionStringUtil.IsNullOrEmpty(settings.bb("AuthMode"));
 			if (flag) {
 				settings.st("authmode", settings.bb("AuthMode").ToUpper());
 			}
-			flag = !ConnectionStringUtil.md(settings.bb("Scope"));
+			flag = !ConnectionStringUtil.IsNullOrEmpty(settings.bb("Scope"));
 			if (flag) {
 				settings.st("scope", settings.bb("Scope"));
 			}
-			flag = !ConnectionStringUtil.md(settings.bb("CallbackURL"));
+			flag = !ConnectionStringUtil.IsNullOrEmpty(settings.bb("CallbackURL"));
 			if (flag) {
 				settings.st("redirect_uri", settings.bb("CallbackURL"));
 			}
-			flag = !ConnectionStringUtil.md(settings.bb("ApprovalPrompt"));
+			flag = !ConnectionStringUtil.IsNullOrEmpty(settings.bb("ApprovalPrompt"));
 			if (flag) {
 				settings.st("approval_prompt", settings.bb("ApprovalPrompt").ToUpper());
 			}
-			flag = !ConnectionStringUtil.md(settings.bb("ResponseType"));
+			flag = !ConnectionStringUtil.IsNullOrEmpty(settings.bb("ResponseType"));
 			if (flag) {
 				settings.st("response_type", settings.bb("ResponseType").ToUpper());
 			}
-			flag = !ConnectionStringUtil.md(settings.bb("AccessType"));
+			flag = !ConnectionStringUtil.IsNullOrEmpty(settings.bb("AccessType"));
 			if (flag) {
 				settings.st("access_type", settings.bb("AccessType").ToUpper());
 			}
-			flag = !ConnectionStringUtil.md(settings.bb("authmode"));
+			flag = !ConnectionStringUtil.IsNullOrEmpty(settings.bb("authmode"));
 			if (flag) {
 				string text = settings.bb("authmode");
 				bool flag2 = StringHelper2.EqualsIgnoreCase(text, "APP");
@@ -97,11 +97,11 @@ namespace GoogleCalendarProvider {
 					settings.st("access_type", "OFFLINE");
 				}
 			}
-			flag = !ConnectionStringUtil.md(settings.bb("OAuthRefreshToken"));
+			flag = !ConnectionStringUtil.IsNullOrEmpty(settings.bb("OAuthRefreshToken"));
 			if (flag) {
 				settings.st("refreshToken", settings.bb("OAuthRefreshToken"));
 			}
-			flag = !ConnectionStringUtil.md(settings.bb("Verifier"));
+			flag = !ConnectionStringUtil.IsNullOrEmpty(settings.bb("Verifier"));
 			if (flag) {
 				settings.st("code", settings.bb("Verifier"));
 			}

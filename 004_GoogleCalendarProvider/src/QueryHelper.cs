@@ -286,32 +286,32 @@ namespace GoogleCalendarProvider {
 
       // PageSize from the connection is copied only when the header set does not already have one,
       // so an existing value wins.
-      ag = !ConnectionStringUtil.md(b.bb("PageSize")) || ConnectionStringUtil.md(h.GetConnectionProperty("PageSize"));
+      ag = !ConnectionStringUtil.IsNullOrEmpty(b.bb("PageSize")) || ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("PageSize"));
       if (!ag) {
         b.st("PageSize", h.GetConnectionProperty("PageSize"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("SSLCert"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("SSLCert"));
       if (!ag) {
         b.st("SSLCert", h.GetConnectionProperty("SSLCert"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("SSLServerCert"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("SSLServerCert"));
       if (!ag) {
         b.st("SSLCert", h.GetConnectionProperty("SSLServerCert"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("Logfile"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("Logfile"));
       if (!ag) {
         b.st("Logfile", h.GetConnectionProperty("Logfile"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("Verbosity"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("Verbosity"));
       if (!ag) {
         b.st("Verbosity", h.GetConnectionProperty("Verbosity"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("FirewallServer"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("FirewallServer"));
       if (!ag) {
         b.st("firewall_server", h.GetConnectionProperty("FirewallServer"));
       }
@@ -319,197 +319,197 @@ namespace GoogleCalendarProvider {
       string k = h.GetConnectionProperty("FirewallType");
       // A FirewallType of "NONE" (any case) sends no firewall type; other values are sent in upper
       // case.
-      ag = ConnectionStringUtil.md(k) || k.ToUpper().Equals("NONE");
+      ag = ConnectionStringUtil.IsNullOrEmpty(k) || k.ToUpper().Equals("NONE");
       if (!ag) {
         b.st("firewall_type", k.ToUpper());
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("FirewallUser"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("FirewallUser"));
       if (!ag) {
         b.st("firewall_user", h.GetConnectionProperty("FirewallUser"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("FirewallPassword"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("FirewallPassword"));
       if (!ag) {
         b.st("firewall_password", h.GetConnectionProperty("FirewallPassword"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("FirewallPort"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("FirewallPort"));
       if (!ag) {
         b.st("firewall_port", h.GetConnectionProperty("FirewallPort"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("ProxyAutoDetect"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("ProxyAutoDetect"));
       if (!ag) {
         b.st("proxy_auto", h.GetConnectionProperty("ProxyAutoDetect").ToUpper());
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("ProxyAuthScheme"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("ProxyAuthScheme"));
       if (!ag) {
         b.st("proxy_authscheme", h.GetConnectionProperty("ProxyAuthScheme").ToUpper());
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("ProxySSLType"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("ProxySSLType"));
       if (!ag) {
         b.st("proxy_ssltype", h.GetConnectionProperty("ProxySSLType"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("ProxyServer"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("ProxyServer"));
       if (!ag) {
         b.st("proxy_server", h.GetConnectionProperty("ProxyServer"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("ProxyUser"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("ProxyUser"));
       if (!ag) {
         b.st("proxy_user", h.GetConnectionProperty("ProxyUser"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("ProxyPassword"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("ProxyPassword"));
       if (!ag) {
         b.st("proxy_password", h.GetConnectionProperty("ProxyPassword"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("ProxyPort"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("ProxyPort"));
       if (!ag) {
         b.st("proxy_port", h.GetConnectionProperty("ProxyPort"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("ProxyExceptions"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("ProxyExceptions"));
       if (!ag) {
         b.st("proxy_exceptions", h.GetConnectionProperty("ProxyExceptions"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("Timeout"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("Timeout"));
       if (!ag) {
         b.st("timeout", h.GetConnectionProperty("Timeout"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("HTTPTestFile"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("HTTPTestFile"));
       if (!ag) {
         b.st("__httptestfile", h.GetConnectionProperty("HTTPTestFile"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("GenerateHTTPTestFile"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("GenerateHTTPTestFile"));
       if (!ag) {
         b.st("__genhttptestfile", h.GetConnectionProperty("GenerateHTTPTestFile"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("GenerateHTTPTestFileParams"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("GenerateHTTPTestFileParams"));
       if (!ag) {
         b.st("__genhttptestfileparams", h.GetConnectionProperty("GenerateHTTPTestFileParams"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("UseHTTPLight"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("UseHTTPLight"));
       if (!ag) {
         b.st("UsePlatformHTTP", h.GetConnectionProperty("UseHTTPLight"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("UseManagedSecurityAPI"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("UseManagedSecurityAPI"));
       if (!ag) {
         b.st("usemanagedsecurityapi", h.GetConnectionProperty("UseManagedSecurityAPI"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("UseInternalSecurityAPI"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("UseInternalSecurityAPI"));
       if (!ag) {
         b.st("useinternalsecurityapi", h.GetConnectionProperty("UseInternalSecurityAPI"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("UseHTTPKeepAlive"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("UseHTTPKeepAlive"));
       if (!ag) {
         b.st("usehttpkeepalive", h.GetConnectionProperty("UseHTTPKeepAlive"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("RecordToFile"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("RecordToFile"));
       if (!ag) {
         b.st("recordtofile", h.GetConnectionProperty("RecordToFile"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("kerberosspn"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("kerberosspn"));
       if (!ag) {
         b.st("kerberosspn", h.GetConnectionProperty("kerberosspn"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("kerberostoken"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("kerberostoken"));
       if (!ag) {
         b.st("kerberostoken", h.GetConnectionProperty("kerberostoken"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("kerberoskeytabfile"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("kerberoskeytabfile"));
       if (!ag) {
         b.st("kerberoskeytabfile", h.GetConnectionProperty("kerberoskeytabfile"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("KerberosKDC"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("KerberosKDC"));
       if (!ag) {
         b.st("KerberosKDC", h.GetConnectionProperty("KerberosKDC"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("KerberosRealm"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("KerberosRealm"));
       if (!ag) {
         b.st("KerberosRealm", h.GetConnectionProperty("KerberosRealm"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("OAuthTokenLeaseTime"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("OAuthTokenLeaseTime"));
       if (!ag) {
         b.st("OAuthTokenLeaseTime", h.GetConnectionProperty("OAuthTokenLeaseTime"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("webservertimeout"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("webservertimeout"));
       if (!ag) {
         b.st("webservertimeout", h.GetConnectionProperty("webservertimeout"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("SSLClientCertType"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("SSLClientCertType"));
       if (!ag) {
         b.st("SSLClientCertType", h.GetConnectionProperty("SSLClientCertType"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("SSLClientCert"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("SSLClientCert"));
       if (!ag) {
         b.st("SSLClientCert", h.GetConnectionProperty("SSLClientCert"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("SSLClientCertPassword"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("SSLClientCertPassword"));
       if (!ag) {
         b.st("SSLClientCertPassword", h.GetConnectionProperty("SSLClientCertPassword"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("SSLClientCertSubject"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("SSLClientCertSubject"));
       if (!ag) {
         b.st("SSLClientCertSubject", h.GetConnectionProperty("SSLClientCertSubject"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("SupportEnhancedSQL"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("SupportEnhancedSQL"));
       if (!ag) {
         b.st("SupportEnhancedSQL", h.GetConnectionProperty("SupportEnhancedSQL"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("ReturnCatalog"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("ReturnCatalog"));
       if (!ag) {
         b.st("ReturnCatalog", h.GetConnectionProperty("ReturnCatalog"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("ReturnSchema"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("ReturnSchema"));
       if (!ag) {
         b.st("ReturnSchema", h.GetConnectionProperty("ReturnSchema"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("cookies"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("cookies"));
       if (!ag) {
         ApplyCookieHeader(h.GetConnectionProperty("cookies"), b);
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("OEMOAuthSuccess"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("OEMOAuthSuccess"));
       if (!ag) {
         b.st("OEMOAuthSuccess", h.GetConnectionProperty("OEMOAuthSuccess"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("OEMOAuthFailure"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("OEMOAuthFailure"));
       if (!ag) {
         b.st("OEMOAuthFailure", h.GetConnectionProperty("OEMOAuthFailure"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("UserAgent"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("UserAgent"));
       if (!ag) {
         b.st("UserAgent", h.GetConnectionProperty("UserAgent"));
       }
@@ -525,7 +525,7 @@ namespace GoogleCalendarProvider {
           if (!ag) {
             string s = StringHelper2.Substring(q, "IntConfig".Length);
             string y = h.GetConnectionProperty(q);
-            ag = ConnectionStringUtil.md(s) || ConnectionStringUtil.md(y);
+            ag = ConnectionStringUtil.IsNullOrEmpty(s) || ConnectionStringUtil.IsNullOrEmpty(y);
             if (!ag) {
               b.st("internalconfig#", s + "=" + y);
             } else {
@@ -535,17 +535,17 @@ namespace GoogleCalendarProvider {
         }
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("RetryStatusCodes"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("RetryStatusCodes"));
       if (!ag) {
         b.st("RetryStatusCodes", h.GetConnectionProperty("RetryStatusCodes"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("PlatformErrors"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("PlatformErrors"));
       if (!ag) {
         b.st("PlatformErrors", h.GetConnectionProperty("PlatformErrors"));
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("customheaders"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("customheaders"));
       if (!ag) {
         // The literal four-character text "\r\n" is treated as a line break, so headers can be
         // written on one line.
@@ -569,7 +569,7 @@ namespace GoogleCalendarProvider {
         }
       }
 
-      ag = ConnectionStringUtil.md(h.GetConnectionProperty("customurlparams"));
+      ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("customurlparams"));
       if (!ag) {
         b.st("customurlparams", h.GetConnectionProperty("customurlparams"));
       }
@@ -1265,8 +1265,8 @@ namespace GoogleCalendarProvider {
         h.Au(m);
         // Uses the column's extra info under key l when one is given. If that is empty, it falls
         // back to the column name.
-        q = !ConnectionStringUtil.md(l) ? m.GetExtraInfo(l) : "";
-        y = !ConnectionStringUtil.md(q);
+        q = !ConnectionStringUtil.IsNullOrEmpty(l) ? m.GetExtraInfo(l) : "";
+        y = !ConnectionStringUtil.IsNullOrEmpty(q);
         if (!y) {
           q = m.GetColumnName();
         }
@@ -1443,7 +1443,7 @@ namespace GoogleCalendarProvider {
 
     private static SimpleList<string> ExtractBetween(string b, string h, string k) {
       SimpleList<string> l = null;
-      bool y = ConnectionStringUtil.md(b) || ConnectionStringUtil.md(h) || ConnectionStringUtil.md(k);
+      bool y = ConnectionStringUtil.IsNullOrEmpty(b) || ConnectionStringUtil.IsNullOrEmpty(h) || ConnectionStringUtil.IsNullOrEmpty(k);
       if (!y) {
         l = new SimpleList<string>();
         int m = 0;
@@ -1492,7 +1492,7 @@ namespace GoogleCalendarProvider {
       // Adds nothing when the column has no extra info under k. Otherwise both the prefixed value
       // and the column name are set.
       string s = b.GetExtraInfo(k);
-      bool y = ConnectionStringUtil.md(s);
+      bool y = ConnectionStringUtil.IsNullOrEmpty(s);
       if (!y) {
         h.st(l, q + s);
         h.st(m, b.GetColumnName());
@@ -1610,7 +1610,7 @@ namespace GoogleCalendarProvider {
       string y = " isrequired=\"" + ConnectionStringUtil.Wu(b.GetExtraInfo("IsRequired"), "") + "\"";
       string z = GetSizeAttributes(b);
       string aa = GetReadonlyAttribute(b, h);
-      string ac = ConnectionStringUtil.md(b.GetReference()) ? "" : " references=\"" + b.GetReference() + "\"";
+      string ac = ConnectionStringUtil.IsNullOrEmpty(b.GetReference()) ? "" : " references=\"" + b.GetReference() + "\"";
       AppendColumnOtherAttributes(b, k);
       string af = "<" + (m ? "input" : "attr") + " name=\"{0}\" xs:type=\"{1}\"{2}{3}{4}{5}{6} description=\"{7}\"{8}/>";
       return string.Format(af, (l ? ConnectionStringUtil.Qm(b.GetColumnName()) : ConnectionStringUtil.xx(b.GetColumnName(), false, true)), q, s, y, z, aa, ac, ConnectionStringUtil.QO(ConnectionStringUtil.Wu(b.GetDescription(), "")), k.ToString());
@@ -1682,7 +1682,7 @@ namespace GoogleCalendarProvider {
     private static string BuildMethodScript(string b, string h) {
       string k = "";
       // An empty method or operation produces no script block.
-      bool l = ConnectionStringUtil.md(b) || ConnectionStringUtil.md(h);
+      bool l = ConnectionStringUtil.IsNullOrEmpty(b) || ConnectionStringUtil.IsNullOrEmpty(h);
       if (!l) {
         k = "\r\n  <api:script method=\"{0}\">\r\n    <api:call op=\"{1}\">\r\n      <api:push/>\r\n    </api:call>\r\n  </api:script>\r\n";
         k = string.Format(k, b, h);
@@ -1695,7 +1695,7 @@ namespace GoogleCalendarProvider {
       string l = b.GetExtraInfo(k);
       // A '/' in the value becomes '_' before lower-casing, for example "a/B" becomes "a_b".
       l = ConnectionStringUtil.xs(l, "/", "_");
-      bool m = ConnectionStringUtil.md(l);
+      bool m = ConnectionStringUtil.IsNullOrEmpty(l);
       if (!m) {
         h.x(b.GetColumnName().ToLower(), l.ToLower());
       }
@@ -1706,7 +1706,7 @@ namespace GoogleCalendarProvider {
       string q = h.bb(m);
       // The value is copied only when the column's flag l parses as true and the header has a
       // non-empty value.
-      bool s = !ConnectionStringUtil.WF(b.GetExtraInfo(l), false) || ConnectionStringUtil.md(q);
+      bool s = !ConnectionStringUtil.WF(b.GetExtraInfo(l), false) || ConnectionStringUtil.IsNullOrEmpty(q);
       if (!s) {
         k.H(m.ToLower(), h.bb(m));
       }

@@ -144,9 +144,9 @@ namespace GoogleCalendarProvider
             SetLocalHost(b.bb("localhost"));
             SetSslClientCert(b.bb("SSLClientCert"));
             SetSslClientCertPassword(b.bb("SSLClientCertPassword"));
-            SetSslClientCertSubject(GoogleCalendarProvider.ConnectionStringUtil.md(b.bb("SSLClientCertSubject")) ? "*" : b.bb("SSLClientCertSubject"));
+            SetSslClientCertSubject(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.bb("SSLClientCertSubject")) ? "*" : b.bb("SSLClientCertSubject"));
             SetSslClientCertType(b.bb("SSLClientCertType"));
-            if (!(GoogleCalendarProvider.ConnectionStringUtil.md(b.bb("contenttype"))))
+            if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.bb("contenttype"))))
                 SetContentType(b.bb("contenttype"));
             SetHttpVersion(b.bb(""));
             SetTransferDataLimit(b.bb("TransferDataLimit"));
@@ -172,7 +172,7 @@ namespace GoogleCalendarProvider
         }
         void ApplyLoggingSettings(HttpHeaderSet b)
         {
-            if (!(GoogleCalendarProvider.ConnectionStringUtil.md("verbosity")))
+            if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty("verbosity")))
             {
                 SetLogFile(b.bb("logfile"));
                 SetVerbosity(b.bb("verbosity"));
@@ -180,7 +180,7 @@ namespace GoogleCalendarProvider
                 SetHideResponse(GoogleCalendarProvider.ConnectionStringUtil.WF(b.bb("hidingreponse"), false));
                 this.SetConnectionId(b.bb("connectionid"));
                 String sensitiveParams;
-                if (!(GoogleCalendarProvider.ConnectionStringUtil.md(sensitiveParams = b.bb("sensitiveurlparams")))) {
+                if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(sensitiveParams = b.bb("sensitiveurlparams")))) {
                     SetSensitiveParams(sensitiveParams);
                     if (this.userDomain != null && GoogleCalendarProvider.ConnectionStringUtil.WJ(this.userDomain, "basic")) {
                         sensitiveHeaders.Add("Authorization");
@@ -190,13 +190,13 @@ namespace GoogleCalendarProvider
         }
         void ApplyBodySettings(HttpHeaderSet b)
         {
-            if (!(GoogleCalendarProvider.ConnectionStringUtil.md(b.bb("attachfile"))))
+            if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.bb("attachfile"))))
                 SetBodyFile(b.bb("attachfile"));
-            if (!(GoogleCalendarProvider.ConnectionStringUtil.md(b.bb("charset"))))
+            if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.bb("charset"))))
                 this.SetCharset(b.bb("charset"));
-            if (!(GoogleCalendarProvider.ConnectionStringUtil.md(b.bb("retryoncommonerror"))))
+            if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.bb("retryoncommonerror"))))
                 SetRetryOnCommonError(GoogleCalendarProvider.ConnectionStringUtil.WF(b.bb("retryoncommonerror"), true));
-            if (!(GoogleCalendarProvider.ConnectionStringUtil.md(b.bb("platformerrors"))))
+            if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.bb("platformerrors"))))
             {
                 String[] strs = GoogleCalendarProvider.ConnectionStringUtil.II(b.bb("platformerrors"), true);
                 platformErrors = new String[strs.Length];
@@ -206,14 +206,14 @@ namespace GoogleCalendarProvider
                 }
             }
             ApplyRetrySettings(b);
-            if (!(GoogleCalendarProvider.ConnectionStringUtil.md(b.bb("encodingsensitivepostdata"))))
+            if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.bb("encodingsensitivepostdata"))))
                 SetEncodeSensitivePostData(GoogleCalendarProvider.ConnectionStringUtil.WF(b.bb("encodingsensitivepostdata"), false));
             this.postData = b.bb("");
             isByteData = GoogleCalendarProvider.ConnectionStringUtil.WF(b.bb("__httpTestFileIsByteData"), isByteData);
             {
                 String testFile;
                 String testRules;
-                if (!(GoogleCalendarProvider.ConnectionStringUtil.md(testFile = b.bb(""))))
+                if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(testFile = b.bb(""))))
                     expectations = ParseExpectations(testFile, testRules = b.bb(""));
             }
         }
@@ -231,14 +231,14 @@ namespace GoogleCalendarProvider
             {
                 testRules.lineSeparator = "\n";
             }
-            if (!(GoogleCalendarProvider.ConnectionStringUtil.md(trText)))
+            if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(trText)))
             {
                 testRules.expectedLineCount = GoogleCalendarProvider.ConnectionStringUtil.Ip(trText, testRules.lineSeparator).Length + 3;
             }
             else
                 testRules.expectedLineCount = 1;
             testRules.testFile = str;
-            if (GoogleCalendarProvider.ConnectionStringUtil.md(str2))
+            if (GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(str2))
             {
                 testRules.hasRequestLines = testRules.hasResponseLines = true;
                 return testRules;
@@ -312,7 +312,7 @@ namespace GoogleCalendarProvider
                     }
                     {
                         String recFile = b.bb("recordtofile");
-                        if (!(GoogleCalendarProvider.ConnectionStringUtil.md(recFile)))
+                        if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(recFile)))
                         {
                             this.AddConfigLine("RecordToFile=\"" + recFile + "\"");
                         }
@@ -329,7 +329,7 @@ namespace GoogleCalendarProvider
                     {
                         this.AddConfigLine("UsePlatformHTTPClient=true");
                     }
-                    if (!(GoogleCalendarProvider.ConnectionStringUtil.md(b.bb("SSLEnabledProtocols"))))
+                    if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.bb("SSLEnabledProtocols"))))
                     {
                         this.AddConfigLine("SSLEnabledProtocols=" + b.bb("SSLEnabledProtocols"));
                     }
@@ -337,7 +337,7 @@ namespace GoogleCalendarProvider
                     {
                         this.AddConfigLine("PreAuthenticate=true");
                     }
-                    if (!(GoogleCalendarProvider.ConnectionStringUtil.md(b.bb("PostDataAfterNegotiate"))))
+                    if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.bb("PostDataAfterNegotiate"))))
                     {
                         this.AddConfigLine("PostDataAfterNegotiate=" + GoogleCalendarProvider.ConnectionStringUtil.WF(b.bb("PostDataAfterNegotiate"), true));
                     }
@@ -453,7 +453,7 @@ namespace GoogleCalendarProvider
         }
         public void ApplyRetrySettings(HttpHeaderSet b)
         {
-            if (!(GoogleCalendarProvider.ConnectionStringUtil.md(b.bb("retrystatuscodes"))))
+            if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.bb("retrystatuscodes"))))
             {
                 String[] vals = GoogleCalendarProvider.ConnectionStringUtil.II(b.bb("retrystatuscodes"), true);
                 retryStatusCodes = new int[vals.Length];
@@ -462,7 +462,7 @@ namespace GoogleCalendarProvider
                     retryStatusCodes[i] = GoogleCalendarProvider.ConnectionStringUtil.mf(vals[i]);
                 }
             }
-            if (!(GoogleCalendarProvider.ConnectionStringUtil.md(b.bb("errormessageencoding"))))
+            if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.bb("errormessageencoding"))))
                 SetErrorMessageEncoding(b.bb("errormessageencoding"));
             int vals2;
             if ((vals2 = b.bE("errorcodepath")) > 0)
@@ -482,7 +482,7 @@ namespace GoogleCalendarProvider
             if ((vals2 = b.bE("errorretrypath")) > 0)
             {
                 String retryMatcht = "EQUALS";
-                if (!GoogleCalendarProvider.ConnectionStringUtil.md(b.bb("retrymatch")) && GoogleCalendarProvider.ConnectionStringUtil.WJ(b.bb("retrymatch"), "CONTAINS"))
+                if (!GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.bb("retrymatch")) && GoogleCalendarProvider.ConnectionStringUtil.WJ(b.bb("retrymatch"), "CONTAINS"))
                 {
                     retryMatcht = "CONTAINS";
                 }
@@ -594,7 +594,7 @@ namespace GoogleCalendarProvider
         }
         public void SetHttpVersion(String s)
         {
-            if (!(GoogleCalendarProvider.ConnectionStringUtil.md(s)))
+            if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(s)))
             {
                 String sv;
                 if ((sv = s).Equals("1.0") || sv.Equals("1"))
@@ -966,12 +966,12 @@ namespace GoogleCalendarProvider
                 AppendSeparator(a);
                 a.Eh("EncoderResponse");
             }
-            if (!(GoogleCalendarProvider.ConnectionStringUtil.md(lineSeparator)))
+            if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(lineSeparator)))
             {
                 AppendSeparator(a);
                 a.Eh("LineSeparator=").Eh(lineSeparator);
             }
-            if (!(GoogleCalendarProvider.ConnectionStringUtil.md(testFile)))
+            if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(testFile)))
             {
                 AppendSeparator(a);
                 a.Eh("HttpTestFile=").Eh(testFile);
@@ -1097,7 +1097,7 @@ namespace GoogleCalendarProvider
             try
             {
                 TraceLogger log;
-                if (!(GoogleCalendarProvider.ConnectionStringUtil.md(str)) && ((log = TraceLogger.ForPath(str)) != null))
+                if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(str)) && ((log = TraceLogger.ForPath(str)) != null))
                 {
                     log.WriteFormat(4, "Certificate verification succeeded! User Authorized SSL Cert: [{0}] Server Cert: [{1}] Accepted: {2}",
                             new String[] { str2, GoogleCalendarProvider.ConnectionStringUtil.Qx(bArr), GoogleCalendarProvider.ConnectionStringUtil.mh(z) });
@@ -1112,7 +1112,7 @@ namespace GoogleCalendarProvider
             try
             {
                 TraceLogger log;
-                if (!(GoogleCalendarProvider.ConnectionStringUtil.md(str)) && (log = TraceLogger.ForPath(str)) != null && arrayList != null)
+                if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(str)) && (log = TraceLogger.ForPath(str)) != null && arrayList != null)
                 {
                     TextBuffer stringBuffer = new TextBuffer();
                     if (z)

@@ -194,7 +194,7 @@ namespace GoogleCalendarProvider
                 HttpHeaderSet result;
                 string success;
 
-                if (!ConnectionStringUtil.md(ConfigFlags.cft))
+                if (!ConnectionStringUtil.IsNullOrEmpty(ConfigFlags.cft))
                 {
                     HttpHeaderSet input = source.dF();
                     input.st(AuthFields.x, user);
@@ -256,7 +256,7 @@ namespace GoogleCalendarProvider
                         }
                     }
 
-                    if (!ConnectionStringUtil.md(ConfigFlags.cfs) && !(StringHelper.e(userName) && StringHelper.e(authToken)))
+                    if (!ConnectionStringUtil.IsNullOrEmpty(ConfigFlags.cfs) && !(StringHelper.e(userName) && StringHelper.e(authToken)))
                     {
                         HttpHeaderSet login = source.dF();
                         login.st(AuthFields.x, userName);
@@ -285,7 +285,7 @@ namespace GoogleCalendarProvider
                         }
                     }
 
-                    if (!ConnectionStringUtil.md(ConfigFlags.cft) && !(StringHelper.e(user) && StringHelper.e(authToken)))
+                    if (!ConnectionStringUtil.IsNullOrEmpty(ConfigFlags.cft) && !(StringHelper.e(user) && StringHelper.e(authToken)))
                     {
                         HttpHeaderSet input = source.dF();
                         input.st(AuthFields.x, user);
@@ -407,7 +407,7 @@ namespace GoogleCalendarProvider
 
         private static string[] SplitNames(string names)
         {
-            if (ConnectionStringUtil.md(names))
+            if (ConnectionStringUtil.IsNullOrEmpty(names))
             {
                 return null;
             }

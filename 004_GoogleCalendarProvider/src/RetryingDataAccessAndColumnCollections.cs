@@ -880,7 +880,7 @@ namespace GoogleCalendarProvider
 
 		/// <summary>
 		/// Builds the name-to-position index on first use. Names are upper-cased so that lookups
-		/// ignore case. Items whose names fail the md check are not indexed. Every position counts,
+		/// ignore case. Items with a null or empty name are not indexed. Every position counts,
 		/// so the stored positions stay aligned with Items. Any change to Items must clear
 		/// indexByKey, or stale positions will be returned.
 		/// </summary>
@@ -897,7 +897,7 @@ namespace GoogleCalendarProvider
 						tv current = enumerator.Current;
 						num++;
 						string text = this.GetKeyName(current);
-						if (!ConnectionStringUtil.md(text))
+						if (!ConnectionStringUtil.IsNullOrEmpty(text))
 						{
 							string key = text.ToUpper();
 							this.indexByKey.x(key, num);
@@ -1084,11 +1084,11 @@ namespace GoogleCalendarProvider
 		{
 			try
 			{
-				bool flag = !ConnectionStringUtil.md(refColumnName) && !StringHelper2.EqualsIgnoreCase(refColumnName, columnName);
+				bool flag = !ConnectionStringUtil.IsNullOrEmpty(refColumnName) && !StringHelper2.EqualsIgnoreCase(refColumnName, columnName);
 				for (int i = 0; i < this.Count(); i++)
 				{
 					ColumnInfo columnInfo = this.GetAt(i);
-					if (ConnectionStringUtil.md(tableRefName) || StringHelper2.EqualsIgnoreCase(tableRefName, columnInfo.GetTableAlias()))
+					if (ConnectionStringUtil.IsNullOrEmpty(tableRefName) || StringHelper2.EqualsIgnoreCase(tableRefName, columnInfo.GetTableAlias()))
 					{
 						if (flag)
 						{

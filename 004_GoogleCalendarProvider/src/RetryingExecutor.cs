@@ -170,7 +170,7 @@ namespace GoogleCalendarProvider
 			((ExecutionGate)target).I(false);
 			// When procedure.o is empty, the procedure runs by its s value; otherwise a command is
 			// built from l, F and o.
-			bool flag2 = StringUtil.md(procedure.o);
+			bool flag2 = StringUtil.IsNullOrEmpty(procedure.o);
 			if (flag2)
 			{
 				request.i.bR(procedure.s);

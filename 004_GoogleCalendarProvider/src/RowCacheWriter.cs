@@ -290,7 +290,7 @@ namespace GoogleCalendarProvider {
 
                 // A session error message, when present, replaces the generic one that names the
                 // failing row number.
-                if (!ConnectionStringUtil.md(Session.r()))
+                if (!ConnectionStringUtil.IsNullOrEmpty(Session.r()))
                     message.Eh(Session.r()).Eh(Environment.NewLine);
                 else
                     message.Eh("Failed to cache row [").Eh(rowCount).Eh("] ").Eh(ConnectionStringUtil.On(ex)).Eh(Environment.NewLine);

@@ -29,7 +29,7 @@ namespace GoogleCalendarProvider {
                 lock (syncRoot) {
                     string suffix = options.a;
 
-                    if (ConnectionStringUtil.md(suffix))
+                    if (ConnectionStringUtil.IsNullOrEmpty(suffix))
                         suffix = "evdefen_temporary_table";
 
                     tempTable = new SqlTable(table.GetCatalog(), table.GetSchema(), table.GetName() + "_" + suffix);

@@ -157,24 +157,24 @@ namespace GoogleCalendarProvider {
 		private void EnsureAccessToken() {
 			string mode = connection.GetConnectionProperty("initiateoauth");
 			if (!(ConnectionStringUtil.WJ(mode, "REFRESH") || ConnectionStringUtil.WJ(mode, "GETANDREFRESH"))) return;
-			if (!ConnectionStringUtil.md(connection.GetConnectionProperty("oauthaccesstoken"))) return;
+			if (!ConnectionStringUtil.IsNullOrEmpty(connection.GetConnectionProperty("oauthaccesstoken"))) return;
 			string location = connection.GetConnectionProperty("oauthsettingslocation");
 			string refresh = connection.GetConnectionProperty("oauthrefreshtoken");
-			if (ConnectionStringUtil.md(refresh)) refresh = ReadSetting(location, "oauthrefreshtoken");
-			if (ConnectionStringUtil.md(refresh))
+			if (ConnectionStringUtil.IsNullOrEmpty(refresh)) refresh = ReadSetting(location, "oauthrefreshtoken");
+			if (ConnectionStringUtil.IsNullOrEmpty(refresh))
 				throw new KeywordException("OAuthException", "InitiateOAuth needs an OAuthRefreshToken; get one with GetOAuthAuthorizationURL and GetOAuthAccessToken.");
 			HttpHeaderSet input = NewInput(false);
 			input.setValue("OAuthRefreshToken", refresh);
 			SimpleList<HttpHeaderSet> rows = RunProcedure("RefreshOAuthAccessToken", input);
 			string token = rows.Count > 0 ? rows[0].getValue("OAuthAccessToken") : null;
-			if (ConnectionStringUtil.md(token)) throw new KeywordException("OAuthException", "The OAuth access token could not be refreshed.");
+			if (ConnectionStringUtil.IsNullOrEmpty(token)) throw new KeywordException("OAuthException", "The OAuth access token could not be refreshed.");
 			string newRefresh = rows[0].getValue("OAuthRefreshToken");
 			connection.SetConnectionProperty("oauthaccesstoken", token);
-			WriteSettings(location, token, ConnectionStringUtil.md(newRefresh) ? refresh : newRefresh);
+			WriteSettings(location, token, ConnectionStringUtil.IsNullOrEmpty(newRefresh) ? refresh : newRefresh);
 		}
 
 		private static string ReadSetting(string location, string name) {
-			if (ConnectionStringUtil.md(location)) return null;
+			if (ConnectionStringUtil.IsNullOrEmpty(location)) return null;
 			string text;
 			if (location.StartsWith("memory://", StringComparison.OrdinalIgnoreCase)) {
 				lock (memorySettings) if (!memorySettings.TryGetValue(location, out text)) return null;
@@ -189,7 +189,7 @@ namespace GoogleCalendarProvider {
 		}
 
 		private static void WriteSettings(string location, string accessToken, string refreshToken) {
-			if (ConnectionStringUtil.md(location)) return;
+			if (ConnectionStringUtil.IsNullOrEmpty(location)) return;
 			ConnectionStringWriter writer = new ConnectionStringWriter();
 			writer.a("oauthaccesstoken", accessToken);
 			writer.a("oauthrefreshtoken", refreshToken);
@@ -232,7 +232,7 @@ namespace GoogleCalendarProvider {
 				// A page that has more after it ends with a row holding "rows@next" (rows so far|page
 				// token); the SELECT runs again from there until a page ends without one.
 				string next;
-				while (rows.Count > 0 && !ConnectionStringUtil.md(next = rows[rows.Count - 1].getValue("rows@next"))) {
+				while (rows.Count > 0 && !ConnectionStringUtil.IsNullOrEmpty(next = rows[rows.Count - 1].getValue("rows@next"))) {
 					HttpHeaderSet page = input.copy();
 					page.setValue("rows@next", next);
 					SimpleList<HttpHeaderSet> more = Run(operation, page, objects);

@@ -53,7 +53,7 @@ namespace GoogleCalendarProvider {
 
 		private static string Required(HttpHeaderSet settings, string name, string setting) {
 			string value = settings.getValue(name);
-			if (ConnectionStringUtil.md(value))
+			if (ConnectionStringUtil.IsNullOrEmpty(value))
 				throw new KeywordException("OAuthException", "The " + setting + " must be specified.");
 			return value;
 		}
@@ -81,7 +81,7 @@ namespace GoogleCalendarProvider {
 		public void Execute(HttpClientHelper context) {
 			HttpHeaderSet settings = context.getUri();
 			string clientId = settings.getValue("OAuthClientId");
-			if (ConnectionStringUtil.md(clientId))
+			if (ConnectionStringUtil.IsNullOrEmpty(clientId))
 				throw new KeywordException("OAuthException", "The OAuthClientId must be specified.");
 			StringBuilder query = new StringBuilder();
 			GetOAuthAccessTokenOperation.Add(query, "scope", settings.getValue("scope") ?? "https://www.googleapis.com/auth/calendar");

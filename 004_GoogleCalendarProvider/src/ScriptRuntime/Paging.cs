@@ -94,7 +94,7 @@ namespace GoogleCalendarProvider
 		/// <summary>The script of a path (its file name among the schema scripts), or null.</summary>
 		public ProcedureDescriptor FindProcedure(string path)
 		{
-			if (ConnectionStringUtil.md(path)) return null;
+			if (ConnectionStringUtil.IsNullOrEmpty(path)) return null;
 			string name = Path.GetFileName(path.Replace('\\', '/')).ToUpperInvariant();
 			return ProviderSchema.Default().GetScript(name) == null ? null : new ProcedureDescriptor(name);
 		}

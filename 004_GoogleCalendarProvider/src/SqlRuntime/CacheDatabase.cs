@@ -78,7 +78,7 @@ namespace GoogleCalendarProvider
 		{
 			string provider = connection.GetConnectionProperty("cacheprovider");
 			string connectionString = connection.GetConnectionProperty("cacheconnection");
-			if (ConnectionStringUtil.md(provider) || ConnectionStringUtil.md(connectionString))
+			if (ConnectionStringUtil.IsNullOrEmpty(provider) || ConnectionStringUtil.IsNullOrEmpty(connectionString))
 				throw new KeywordException("CacheStatement", "No cache database: set CacheProvider and CacheConnection.");
 			string lower = provider.ToLowerInvariant();
 			string dialect = lower.Contains("sqlite") ? "SQLite" : lower.Contains("mysql") ? "MySQL" : "";
