@@ -71,7 +71,7 @@ namespace GoogleCalendarProvider {
 				if (!flag2) {
 					bool flag3 = columnInfo.GetDataType() != 5 && columnInfo.GetDataType() != 17 && columnInfo.GetDataType() != 6;
 					if (!flag3) {
-						bool flag4 = ConnectionStringUtil.IsNullOrEmpty(value) || ConnectionStringUtil.WJ(value, "null");
+						bool flag4 = ConnectionStringUtil.IsNullOrEmpty(value) || ConnectionStringUtil.EqualsIgnoreCase(value, "null");
 						if (!flag4) {
 							this.timeStamp = TimeStamp.v(value, false, true);
 							value = this.timeStamp.sd(columnInfo.GetDataType() == 5 ? "yyyy-MM-dd" : "");
@@ -227,7 +227,7 @@ namespace GoogleCalendarProvider {
 				result = new string[]{ (!this.hasKeyFilter) ? ("/calendars/" + ConnectionStringUtil.mr(extraInfo) + "/events") : ("/calendars/" + ConnectionStringUtil.mr(extraInfo) + "/events/{id}") };
 			}
 			else {
-				bool flag2 = ConnectionStringUtil.WJ(tableName, "Calendars");
+				bool flag2 = ConnectionStringUtil.EqualsIgnoreCase(tableName, "Calendars");
 				if (flag2) {
 					bool flag3 = this.statementType == EvdeFen.Sql.StatementType.SELECT;
 					if (flag3) {
@@ -243,14 +243,14 @@ namespace GoogleCalendarProvider {
 					}
 				}
 				else {
-					bool flag4 = ConnectionStringUtil.WJ(tableName, "Colors");
+					bool flag4 = ConnectionStringUtil.EqualsIgnoreCase(tableName, "Colors");
 					if (flag4) {
 						result = new string[]{
 							"/colors"
 						};
 					}
 					else {
-						bool flag5 = ConnectionStringUtil.WJ(tableName, "EventInstances");
+						bool flag5 = ConnectionStringUtil.EqualsIgnoreCase(tableName, "EventInstances");
 						if (flag5) {
 							result = new string[]{
 								"/calendars/{calendarid}/events/{eventid}/instances"

@@ -105,86 +105,86 @@ namespace GoogleCalendarProvider
         }
 
         /// <summary>
-        /// Table names are compared with ConnectionStringUtil.WJ rather than ==.
+        /// Table names are compared with ConnectionStringUtil.EqualsIgnoreCase rather than ==.
         /// sys_connection_props and sys_connection_properties are two names for one layout. Any
         /// other name throws "does not exist".
         /// </summary>
         public override EvdeFen.Sql.ColumnInfo[] GetColumns(string catalog, string schema, string table)
         {
             ColumnInfoCollection columns;
-            if (ConnectionStringUtil.WJ("sys_catalogs", table))
+            if (ConnectionStringUtil.EqualsIgnoreCase("sys_catalogs", table))
             {
                 columns = GetCatalogsColumns();
             }
-            else if (ConnectionStringUtil.WJ("sys_schemas", table))
+            else if (ConnectionStringUtil.EqualsIgnoreCase("sys_schemas", table))
             {
                 columns = GetSchemasColumns();
             }
-            else if (ConnectionStringUtil.WJ("sys_tables", table))
+            else if (ConnectionStringUtil.EqualsIgnoreCase("sys_tables", table))
             {
                 columns = GetTablesColumns();
             }
-            else if (ConnectionStringUtil.WJ("sys_views", table))
+            else if (ConnectionStringUtil.EqualsIgnoreCase("sys_views", table))
             {
                 columns = GetViewsColumns();
             }
-            else if (ConnectionStringUtil.WJ("sys_tablesviews", table))
+            else if (ConnectionStringUtil.EqualsIgnoreCase("sys_tablesviews", table))
             {
                 columns = GetTablesViewsColumns();
             }
-            else if (ConnectionStringUtil.WJ("sys_tablecolumns", table))
+            else if (ConnectionStringUtil.EqualsIgnoreCase("sys_tablecolumns", table))
             {
                 columns = GetTableColumnsColumns();
             }
-            else if (ConnectionStringUtil.WJ("sys_viewcolumns", table))
+            else if (ConnectionStringUtil.EqualsIgnoreCase("sys_viewcolumns", table))
             {
                 columns = GetViewColumnsColumns();
             }
-            else if (ConnectionStringUtil.WJ("sys_procedures", table))
+            else if (ConnectionStringUtil.EqualsIgnoreCase("sys_procedures", table))
             {
                 columns = GetProceduresColumns();
             }
-            else if (ConnectionStringUtil.WJ("sys_procedureparameters", table))
+            else if (ConnectionStringUtil.EqualsIgnoreCase("sys_procedureparameters", table))
             {
                 columns = GetProcedureParametersColumns();
             }
-            else if (ConnectionStringUtil.WJ("sys_keycolumns", table))
+            else if (ConnectionStringUtil.EqualsIgnoreCase("sys_keycolumns", table))
             {
                 columns = GetKeyColumnsColumns();
             }
-            else if (ConnectionStringUtil.WJ("sys_foreignkeys", table))
+            else if (ConnectionStringUtil.EqualsIgnoreCase("sys_foreignkeys", table))
             {
                 columns = GetForeignKeysColumns();
             }
-            else if (ConnectionStringUtil.WJ("sys_connection_props", table) || ConnectionStringUtil.WJ("sys_connection_properties", table))
+            else if (ConnectionStringUtil.EqualsIgnoreCase("sys_connection_props", table) || ConnectionStringUtil.EqualsIgnoreCase("sys_connection_properties", table))
             {
                 columns = GetConnectionPropsColumns();
             }
-            else if (ConnectionStringUtil.WJ("sys_sqlinfo", table))
+            else if (ConnectionStringUtil.EqualsIgnoreCase("sys_sqlinfo", table))
             {
                 columns = GetSqlInfoColumns();
             }
-            else if (ConnectionStringUtil.WJ("sys_querystats", table))
+            else if (ConnectionStringUtil.EqualsIgnoreCase("sys_querystats", table))
             {
                 columns = GetQueryStatsColumns();
             }
-            else if (ConnectionStringUtil.WJ("sys_syncstatus", table))
+            else if (ConnectionStringUtil.EqualsIgnoreCase("sys_syncstatus", table))
             {
                 columns = GetSyncStatusColumns();
             }
-            else if (ConnectionStringUtil.WJ("sys_identity", table))
+            else if (ConnectionStringUtil.EqualsIgnoreCase("sys_identity", table))
             {
                 columns = GetIdentityColumns();
             }
-            else if (ConnectionStringUtil.WJ("sys_indexes", table))
+            else if (ConnectionStringUtil.EqualsIgnoreCase("sys_indexes", table))
             {
                 columns = GetIndexesColumns();
             }
-            else if (ConnectionStringUtil.WJ("sys_options", table))
+            else if (ConnectionStringUtil.EqualsIgnoreCase("sys_options", table))
             {
                 columns = GetOptionsColumns();
             }
-            else if (ConnectionStringUtil.WJ("sys_information", table))
+            else if (ConnectionStringUtil.EqualsIgnoreCase("sys_information", table))
             {
                 columns = GetInformationColumns();
             }
@@ -289,30 +289,30 @@ namespace GoogleCalendarProvider
             SimpleList<HttpHeaderSet> rows = null;
             if (!(select.GetCriteria() != null && (criteriaValue == null || criteriaValue.Equals(false))))
             {
-                if (ConnectionStringUtil.WJ("sys_catalogs", select.GetTableName()))
+                if (ConnectionStringUtil.EqualsIgnoreCase("sys_catalogs", select.GetTableName()))
                 {
                     rows = ListCatalogs(catalogMappings);
                 }
-                else if (ConnectionStringUtil.WJ("sys_schemas", select.GetTableName()))
+                else if (ConnectionStringUtil.EqualsIgnoreCase("sys_schemas", select.GetTableName()))
                 {
                     rows = ListSchemas(catalogName);
                 }
-                else if (ConnectionStringUtil.WJ("sys_tables", select.GetTableName()))
+                else if (ConnectionStringUtil.EqualsIgnoreCase("sys_tables", select.GetTableName()))
                 {
                     // TableType may appear more than once, as in IN or OR, so every value is
                     // collected rather than just the first.
                     string[] tableTypes = GetCriteriaValues(select, "TableType", parameters);
                     rows = ListTables(catalogName, schemaName, tableName, tableTypes, tableMappings);
                 }
-                else if (ConnectionStringUtil.WJ("sys_views", select.GetTableName()))
+                else if (ConnectionStringUtil.EqualsIgnoreCase("sys_views", select.GetTableName()))
                 {
                     rows = ListViews(catalogName, schemaName, tableName, viewMappings);
                 }
-                else if (ConnectionStringUtil.WJ("sys_tablesviews", select.GetTableName()))
+                else if (ConnectionStringUtil.EqualsIgnoreCase("sys_tablesviews", select.GetTableName()))
                 {
                     rows = ListTablesAndViews(catalogName, schemaName, tableName);
                 }
-                else if (ConnectionStringUtil.WJ("sys_tablecolumns", select.GetTableName()))
+                else if (ConnectionStringUtil.EqualsIgnoreCase("sys_tablecolumns", select.GetTableName()))
                 {
                     string isKeyValue = GetCriteriaValue(select, "IsKey", parameters);
                     bool isKey = ConnectionStringUtil.WF(isKeyValue, false);
@@ -320,17 +320,17 @@ namespace GoogleCalendarProvider
                     // fetch. keyMode 1 reads the full column list.
                     rows = ListColumnRows(catalogName, schemaName, tableName, columnName, isKey ? 3 : 1, pseudoColumns, tableColumnMappings);
                 }
-                else if (ConnectionStringUtil.WJ("sys_viewcolumns", select.GetTableName()))
+                else if (ConnectionStringUtil.EqualsIgnoreCase("sys_viewcolumns", select.GetTableName()))
                 {
                     string isKeyValue = GetCriteriaValue(select, "IsKey", parameters);
                     bool isKey = ConnectionStringUtil.WF(isKeyValue, false);
                     rows = ListColumnRows(catalogName, schemaName, tableName, columnName, isKey ? 3 : 1, pseudoColumns, viewColumnMappings);
                 }
-                else if (ConnectionStringUtil.WJ("sys_indexes", select.GetTableName()))
+                else if (ConnectionStringUtil.EqualsIgnoreCase("sys_indexes", select.GetTableName()))
                 {
                     rows = ListIndexes(catalogName, schemaName, tableName);
                 }
-                else if (ConnectionStringUtil.WJ("sys_procedures", select.GetTableName()))
+                else if (ConnectionStringUtil.EqualsIgnoreCase("sys_procedures", select.GetTableName()))
                 {
                     // Procedures take CatalogName and SchemaName again without pattern matching.
                     // ProcedureName goes through the same MI unescape, using procedurePattern.
@@ -344,7 +344,7 @@ namespace GoogleCalendarProvider
                     procedureName = ConnectionStringUtil.MI(procedurePattern, buffer) ? null : buffer.ToString();
                     rows = ListProcedures(catalogName, schemaName, procedureName, procedureType);
                 }
-                else if (ConnectionStringUtil.WJ("sys_procedureparameters", select.GetTableName()))
+                else if (ConnectionStringUtil.EqualsIgnoreCase("sys_procedureparameters", select.GetTableName()))
                 {
                     catalogName = GetCriteriaValue(select, "CatalogName", parameters);
                     schemaName = GetCriteriaValue(select, "SchemaName", parameters);
@@ -354,7 +354,7 @@ namespace GoogleCalendarProvider
                     procedureName = ConnectionStringUtil.MI(procedurePattern, buffer) ? null : buffer.ToString();
                     rows = ListProcedureParameters(catalogName, schemaName, procedureName, parameterName);
                 }
-                else if (ConnectionStringUtil.WJ("sys_keycolumns", select.GetTableName()))
+                else if (ConnectionStringUtil.EqualsIgnoreCase("sys_keycolumns", select.GetTableName()))
                 {
                     string isForeignKeyValue = GetCriteriaValue(select, "IsForeignKey", parameters);
                     bool isForeignKey = ConnectionStringUtil.WF(isForeignKeyValue, false);
@@ -378,20 +378,20 @@ namespace GoogleCalendarProvider
 
                     rows = ListKeyColumns(catalogName, schemaName, tableName, columnName, keyMode, pseudoColumns, null);
                 }
-                else if (ConnectionStringUtil.WJ("sys_foreignkeys", select.GetTableName()))
+                else if (ConnectionStringUtil.EqualsIgnoreCase("sys_foreignkeys", select.GetTableName()))
                 {
                     // 5 lists imported foreign keys, the default. 6 lists exported ones and is
                     // chosen only when ForeignKeyType equals FOREIGNKEY_TYPE_EXPORT.
                     int keyMode = 5;
                     String foreignKeyType = GetCriteriaValue(select, "ForeignKeyType", parameters);
-                    if (ConnectionStringUtil.WJ("FOREIGNKEY_TYPE_EXPORT", foreignKeyType))
+                    if (ConnectionStringUtil.EqualsIgnoreCase("FOREIGNKEY_TYPE_EXPORT", foreignKeyType))
                     {
                         keyMode = 6;
                     }
 
                     rows = ListForeignKeys(catalogName, schemaName, tableName, columnName, keyMode, pseudoColumns, null);
                 }
-                else if (ConnectionStringUtil.WJ("sys_connection_props", select.GetTableName()) || ConnectionStringUtil.WJ("sys_connection_properties", select.GetTableName()))
+                else if (ConnectionStringUtil.EqualsIgnoreCase("sys_connection_props", select.GetTableName()) || ConnectionStringUtil.EqualsIgnoreCase("sys_connection_properties", select.GetTableName()))
                 {
                     PropertyDescriptorTable properties = ProviderSettings.BuildPropertyTable();
                     SimpleList<string> propertyNames = connection.ListConnectionPropertyNames();
@@ -452,30 +452,30 @@ namespace GoogleCalendarProvider
                     properties.Q();
                     rows = properties.f();
                 }
-                else if (ConnectionStringUtil.WJ("sys_sqlinfo", select.GetTableName()))
+                else if (ConnectionStringUtil.EqualsIgnoreCase("sys_sqlinfo", select.GetTableName()))
                 {
                     rows = ListSqlInfo(select.GetCriteria(), connection);
                 }
-                else if (ConnectionStringUtil.WJ("sys_querystats", select.GetTableName()))
+                else if (ConnectionStringUtil.EqualsIgnoreCase("sys_querystats", select.GetTableName()))
                 {
                     string queryId = GetCriteriaValue(select, "Id", parameters);
                     string connectionId = GetCriteriaValue(select, "ConnectionId", parameters);
                     rows = ListQueryStats(connectionId, queryId);
                 }
-                else if (ConnectionStringUtil.WJ("sys_syncstatus", select.GetTableName()))
+                else if (ConnectionStringUtil.EqualsIgnoreCase("sys_syncstatus", select.GetTableName()))
                 {
                     string replicateQuery = GetCriteriaValue(select, "Query", parameters);
                     rows = ListSyncStatus(replicateQuery);
                 }
-                else if (ConnectionStringUtil.WJ("sys_identity", select.GetTableName()))
+                else if (ConnectionStringUtil.EqualsIgnoreCase("sys_identity", select.GetTableName()))
                 {
                     rows = ListIdentityRows();
                 }
-                else if (ConnectionStringUtil.WJ("sys_options", select.GetTableName()))
+                else if (ConnectionStringUtil.EqualsIgnoreCase("sys_options", select.GetTableName()))
                 {
                     rows = ListOptions(select.GetCriteria());
                 }
-                else if (ConnectionStringUtil.WJ("sys_information", select.GetTableName()))
+                else if (ConnectionStringUtil.EqualsIgnoreCase("sys_information", select.GetTableName()))
                 {
                     rows = ListInformation();
                 }
@@ -889,9 +889,9 @@ namespace GoogleCalendarProvider
                 values.Add(info.GetTableType());
                 values.Add(info.GetRemark());
                 values.Add(GetIsUpdateable(info, null));
-                // Only a row whose type is exactly TABLE, as compared by WJ, counts as a table.
+                // Only a row whose type is exactly TABLE, as compared by EqualsIgnoreCase, counts as a table.
                 // Every other type takes the view mapping values.
-                bool isTable = ConnectionStringUtil.WJ("TABLE", info.GetTableType());
+                bool isTable = ConnectionStringUtil.EqualsIgnoreCase("TABLE", info.GetTableType());
                 if (tableMappings != null)
                 {
                     using (ItemEnumerator<ExtraColumnMapping> enumerator = tableMappings.L())
@@ -1028,7 +1028,7 @@ namespace GoogleCalendarProvider
 
                 // An exact column name from the query is checked again here, row by row, against
                 // the name columns.Add(i) returns.
-                if (columnName != null && !ConnectionStringUtil.WJ(columnName, columns.Add(i)))
+                if (columnName != null && !ConnectionStringUtil.EqualsIgnoreCase(columnName, columns.Add(i)))
                 {
                     continue;
                 }
@@ -2449,7 +2449,7 @@ namespace GoogleCalendarProvider
 
             // When no type is passed, the row's own type is used. Views default to not updateable
             // and everything else to updateable, unless IsUpdateable extra info says otherwise.
-            bool defaultValue = !ConnectionStringUtil.WJ("VIEW", tableType);
+            bool defaultValue = !ConnectionStringUtil.EqualsIgnoreCase("VIEW", tableType);
             return ConnectionStringUtil.WF(info.GetExtraInfo("IsUpdateable"), defaultValue) ? "true" : "false";
         }
 
@@ -2654,7 +2654,7 @@ namespace GoogleCalendarProvider
 
             public bool Matches(ExtraColumnMapping other)
             {
-                return ConnectionStringUtil.WJ(ColumnName, other.ColumnName);
+                return ConnectionStringUtil.EqualsIgnoreCase(ColumnName, other.ColumnName);
             }
         }
     }

@@ -1037,7 +1037,7 @@ namespace GoogleCalendarProvider {
               SqlColumn q = ag.Current;
               bool s = false;
               for (int y = 0; y < h.g(); y++) {
-                af = !ConnectionStringUtil.WJ(h.GetColumnAt(y).GetColumnName(), q.GetColumnName());
+                af = !ConnectionStringUtil.EqualsIgnoreCase(h.GetColumnAt(y).GetColumnName(), q.GetColumnName());
                 if (!af) {
                   s = true;
                   break;
@@ -1592,7 +1592,7 @@ namespace GoogleCalendarProvider {
 
       af.Eh(BuildMethodScript("GET", l));
       // Views get only the GET block; other tables also get POST, MERGE, DELETE and GETDELETED.
-      bd = ConnectionStringUtil.WJ(b.GetTableType(), "VIEW");
+      bd = ConnectionStringUtil.EqualsIgnoreCase(b.GetTableType(), "VIEW");
       if (!bd) {
         af.Eh(BuildMethodScript("POST", m));
         af.Eh(BuildMethodScript("MERGE", q));
@@ -1636,7 +1636,7 @@ namespace GoogleCalendarProvider {
     private static string GetReadonlyAttribute(ColumnInfo b, string h) {
       string k = "";
       // The readonly attribute is left out entirely for views.
-      bool m = ConnectionStringUtil.WJ(h, "VIEW");
+      bool m = ConnectionStringUtil.EqualsIgnoreCase(h, "VIEW");
       if (!m) {
         bool l = !b.GetIsReadonly();
         if (!l) {

@@ -182,7 +182,7 @@ namespace GoogleCalendarProvider
                 String sensitiveParams;
                 if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(sensitiveParams = b.bb("sensitiveurlparams")))) {
                     SetSensitiveParams(sensitiveParams);
-                    if (this.userDomain != null && GoogleCalendarProvider.ConnectionStringUtil.WJ(this.userDomain, "basic")) {
+                    if (this.userDomain != null && GoogleCalendarProvider.ConnectionStringUtil.EqualsIgnoreCase(this.userDomain, "basic")) {
                         sensitiveHeaders.Add("Authorization");
                     }
                 }
@@ -246,27 +246,27 @@ namespace GoogleCalendarProvider
             String[] strings = GoogleCalendarProvider.ConnectionStringUtil.Ip(str2, ",");
             for (int i = 0; i < strings.Length; i++)
             {
-                if (GoogleCalendarProvider.ConnectionStringUtil.WJ(strings[i], "statuscode"))
+                if (GoogleCalendarProvider.ConnectionStringUtil.EqualsIgnoreCase(strings[i], "statuscode"))
                     testRules.hasStatusCode = true;
-                else if (GoogleCalendarProvider.ConnectionStringUtil.WJ(strings[i], "requestheaders"))
+                else if (GoogleCalendarProvider.ConnectionStringUtil.EqualsIgnoreCase(strings[i], "requestheaders"))
                     testRules.hasRequestHeaders = true;
-                else if (GoogleCalendarProvider.ConnectionStringUtil.WJ(strings[i], "responseheaders"))
+                else if (GoogleCalendarProvider.ConnectionStringUtil.EqualsIgnoreCase(strings[i], "responseheaders"))
                     testRules.hasResponseHeaders = true;
-                else if (GoogleCalendarProvider.ConnectionStringUtil.WJ(strings[i], "requestlines"))
+                else if (GoogleCalendarProvider.ConnectionStringUtil.EqualsIgnoreCase(strings[i], "requestlines"))
                     testRules.hasRequestLines = true;
-                else if (GoogleCalendarProvider.ConnectionStringUtil.WJ(strings[i], "responselines"))
+                else if (GoogleCalendarProvider.ConnectionStringUtil.EqualsIgnoreCase(strings[i], "responselines"))
                     testRules.hasResponseLines = true;
-                else if (GoogleCalendarProvider.ConnectionStringUtil.WJ(strings[i], "validateurl"))
+                else if (GoogleCalendarProvider.ConnectionStringUtil.EqualsIgnoreCase(strings[i], "validateurl"))
                     testRules.validateUrl = true;
-                else if (GoogleCalendarProvider.ConnectionStringUtil.WJ(strings[i], "validatehttpmethod"))
+                else if (GoogleCalendarProvider.ConnectionStringUtil.EqualsIgnoreCase(strings[i], "validatehttpmethod"))
                     testRules.validateHttpMethod = true;
-                else if (GoogleCalendarProvider.ConnectionStringUtil.WJ(strings[i], "ignoreorder"))
+                else if (GoogleCalendarProvider.ConnectionStringUtil.EqualsIgnoreCase(strings[i], "ignoreorder"))
                     testRules.ignoreOrder = true;
-                else if (GoogleCalendarProvider.ConnectionStringUtil.WJ(strings[i], "caseinsensitive"))
+                else if (GoogleCalendarProvider.ConnectionStringUtil.EqualsIgnoreCase(strings[i], "caseinsensitive"))
                     testRules.caseSensitive = true;
-                else if (GoogleCalendarProvider.ConnectionStringUtil.WJ(strings[i], "encoderequest"))
+                else if (GoogleCalendarProvider.ConnectionStringUtil.EqualsIgnoreCase(strings[i], "encoderequest"))
                     testRules.encodeRequest = true;
-                else if (GoogleCalendarProvider.ConnectionStringUtil.WJ(strings[i], "encoderesponse"))
+                else if (GoogleCalendarProvider.ConnectionStringUtil.EqualsIgnoreCase(strings[i], "encoderesponse"))
                     testRules.encodeResponse = true;
             }
             return testRules;
@@ -482,7 +482,7 @@ namespace GoogleCalendarProvider
             if ((vals2 = b.bE("errorretrypath")) > 0)
             {
                 String retryMatcht = "EQUALS";
-                if (!GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.bb("retrymatch")) && GoogleCalendarProvider.ConnectionStringUtil.WJ(b.bb("retrymatch"), "CONTAINS"))
+                if (!GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.bb("retrymatch")) && GoogleCalendarProvider.ConnectionStringUtil.EqualsIgnoreCase(b.bb("retrymatch"), "CONTAINS"))
                 {
                     retryMatcht = "CONTAINS";
                 }

@@ -1030,19 +1030,19 @@ namespace GoogleCalendarProvider
 		/// </summary>
 		protected internal override string GetFieldValue(ColumnInfo item, string matchVal)
 		{
-			if (ConnectionStringUtil.WJ("CatalogName", matchVal))
+			if (ConnectionStringUtil.EqualsIgnoreCase("CatalogName", matchVal))
 			{
 				return item.GetCatalogName();
 			}
-			if (ConnectionStringUtil.WJ("SchemaName", matchVal))
+			if (ConnectionStringUtil.EqualsIgnoreCase("SchemaName", matchVal))
 			{
 				return item.GetSchemaName();
 			}
-			if (ConnectionStringUtil.WJ("TableName", matchVal))
+			if (ConnectionStringUtil.EqualsIgnoreCase("TableName", matchVal))
 			{
 				return item.GetTableName();
 			}
-			if (ConnectionStringUtil.WJ("ColumnName", matchVal))
+			if (ConnectionStringUtil.EqualsIgnoreCase("ColumnName", matchVal))
 			{
 				return item.GetColumnName();
 			}

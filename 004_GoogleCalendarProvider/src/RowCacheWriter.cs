@@ -73,7 +73,7 @@ namespace GoogleCalendarProvider {
             TextBuffer keyBuilder = null;
 
             // Duplicate-key detection is skipped entirely when the provider value RealDB is TRUE.
-            if (!ConnectionStringUtil.WJ(ProviderSettings.GetProviderValue("RealDB"), "TRUE"))
+            if (!ConnectionStringUtil.EqualsIgnoreCase(ProviderSettings.GetProviderValue("RealDB"), "TRUE"))
                 keyBuilder = new TextBuffer();
 
             try {

@@ -17,14 +17,14 @@ namespace GoogleCalendarProvider {
 				if (eq <= 0) continue;
 				string t = pair.Substring(0, eq).Trim();
 				string c = pair.Substring(eq + 1).Trim();
-				if (t == "*" || ConnectionStringUtil.WJ(t, table)) keys.Add(new ColumnKey(t, c));
+				if (t == "*" || ConnectionStringUtil.EqualsIgnoreCase(t, table)) keys.Add(new ColumnKey(t, c));
 			}
 			return keys;
 		}
 
 		public static bool a(SimpleList<ColumnKey> keys, string column) {
 			foreach (ColumnKey key in keys) {
-				if (key.Column == "*" || ConnectionStringUtil.WJ(key.Column, column)) return true;
+				if (key.Column == "*" || ConnectionStringUtil.EqualsIgnoreCase(key.Column, column)) return true;
 			}
 			return false;
 		}

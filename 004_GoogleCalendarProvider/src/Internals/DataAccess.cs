@@ -27,7 +27,7 @@ namespace GoogleCalendarProvider {
 		public override TableInfo[] GetTables(string catalog, string schema, string table) {
 			List<TableInfo> result = new List<TableInfo>();
 			foreach (TableInfo t in ListTables())
-				if (string.IsNullOrEmpty(table) || ConnectionStringUtil.WJ(t.GetTableName(), table)) result.Add(t);
+				if (string.IsNullOrEmpty(table) || ConnectionStringUtil.EqualsIgnoreCase(t.GetTableName(), table)) result.Add(t);
 			result.AddRange(base.GetTables(catalog, schema, table));
 			return result.ToArray();
 		}
@@ -55,7 +55,7 @@ namespace GoogleCalendarProvider {
 		}
 
 		private TableInfo FindTable(string name) {
-			foreach (TableInfo t in ListTables()) if (ConnectionStringUtil.WJ(t.GetTableName(), name)) return t;
+			foreach (TableInfo t in ListTables()) if (ConnectionStringUtil.EqualsIgnoreCase(t.GetTableName(), name)) return t;
 			throw new KeywordException("ListTables", MessageFormatter.Format("A table could not be found that matches {0}.", name));
 		}
 
@@ -100,7 +100,7 @@ namespace GoogleCalendarProvider {
 				result.Add(new SpInfo(connection.GetCatalogName(), connection.GetSchemaName(), info.Groups[1].Value, "PROCEDURE", info.Groups[2].Value, null));
 			}
 			result.Add(new SpInfo(connection.GetCatalogName(), connection.GetSchemaName(), "CreateSchema", "PROCEDURE", "Creates a schema file for the specified table.", null));
-			result.RemoveAll(p => !string.IsNullOrEmpty(procedure) && !ConnectionStringUtil.WJ(p.GetProcedureName(), procedure));
+			result.RemoveAll(p => !string.IsNullOrEmpty(procedure) && !ConnectionStringUtil.EqualsIgnoreCase(p.GetProcedureName(), procedure));
 			result.AddRange(base.GetProcedures(catalog, schema, procedure));
 			return result.ToArray();
 		}
@@ -130,7 +130,7 @@ namespace GoogleCalendarProvider {
 			List<ColumnInfo> columns = new List<ColumnInfo>();
 			foreach (HttpHeaderSet row in rows)
 				foreach (string column in row.getNames())
-					if (!columns.Exists(c => ConnectionStringUtil.WJ(c.GetColumnName(), column))) columns.Add(new ColumnInfo(column, ColumnInfo.DATA_TYPE_VARCHAR, 2000));
+					if (!columns.Exists(c => ConnectionStringUtil.EqualsIgnoreCase(c.GetColumnName(), column))) columns.Add(new ColumnInfo(column, ColumnInfo.DATA_TYPE_VARCHAR, 2000));
 			return new ResultSetWriter(rows, null, Native, new ColumnInfoCollection(columns.ToArray()));
 		}
 
@@ -156,7 +156,7 @@ namespace GoogleCalendarProvider {
 		/// </summary>
 		private void EnsureAccessToken() {
 			string mode = connection.GetConnectionProperty("initiateoauth");
-			if (!(ConnectionStringUtil.WJ(mode, "REFRESH") || ConnectionStringUtil.WJ(mode, "GETANDREFRESH"))) return;
+			if (!(ConnectionStringUtil.EqualsIgnoreCase(mode, "REFRESH") || ConnectionStringUtil.EqualsIgnoreCase(mode, "GETANDREFRESH"))) return;
 			if (!ConnectionStringUtil.IsNullOrEmpty(connection.GetConnectionProperty("oauthaccesstoken"))) return;
 			string location = connection.GetConnectionProperty("oauthsettingslocation");
 			string refresh = connection.GetConnectionProperty("oauthrefreshtoken");
@@ -184,7 +184,7 @@ namespace GoogleCalendarProvider {
 				text = System.IO.File.ReadAllText(path);
 			}
 			ConnectionStringParser parser = new ConnectionStringParser(text);
-			for (NameValueHint pair = parser.B(); pair != null; pair = parser.B()) if (ConnectionStringUtil.WJ(pair.Name, name)) return pair.Hint;
+			for (NameValueHint pair = parser.B(); pair != null; pair = parser.B()) if (ConnectionStringUtil.EqualsIgnoreCase(pair.Name, name)) return pair.Hint;
 			return null;
 		}
 

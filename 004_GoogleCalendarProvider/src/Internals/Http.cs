@@ -264,7 +264,7 @@ namespace GoogleCalendarProvider {
 				if (!string.IsNullOrEmpty(config.GetProxyUser())) proxy.Credentials = new NetworkCredential(config.GetProxyUser(), config.GetProxyPassword());
 				return proxy;
 			}
-			if (!string.IsNullOrEmpty(config.GetFirewallServer()) && ConnectionStringUtil.WJ(config.GetFirewallType(), "TUNNEL")) {
+			if (!string.IsNullOrEmpty(config.GetFirewallServer()) && ConnectionStringUtil.EqualsIgnoreCase(config.GetFirewallType(), "TUNNEL")) {
 				WebProxy proxy = new WebProxy(config.GetFirewallServer(), config.GetFirewallPort() > 0 ? config.GetFirewallPort() : 80);
 				if (!string.IsNullOrEmpty(config.GetFirewallUser())) proxy.Credentials = new NetworkCredential(config.GetFirewallUser(), config.GetFirewallPassword());
 				return proxy;

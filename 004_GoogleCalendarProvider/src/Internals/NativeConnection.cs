@@ -139,8 +139,8 @@ namespace GoogleCalendarProvider {
 		/// <summary>The tables (and views) of the given types ("TABLE", "VIEW"; all for none).</summary>
 		public TableCollection T(string catalog, string schema, string table, string[] types, TableListOptions options) {
 			TableCollection tables = new TableCollection();
-			if (types == null || Array.Exists(types, t => ConnectionStringUtil.WJ(t, "TABLE"))) tables.AddRange(GetTables(catalog, schema, table));
-			if (types == null || Array.Exists(types, t => ConnectionStringUtil.WJ(t, "VIEW"))) tables.AddRange(GetViews(catalog, schema, table));
+			if (types == null || Array.Exists(types, t => ConnectionStringUtil.EqualsIgnoreCase(t, "TABLE"))) tables.AddRange(GetTables(catalog, schema, table));
+			if (types == null || Array.Exists(types, t => ConnectionStringUtil.EqualsIgnoreCase(t, "VIEW"))) tables.AddRange(GetViews(catalog, schema, table));
 			if (!options.IncludeHidden) tables.RemoveMatching(1001, "");
 			if (options.Sort) tables.Sort();
 			return tables;

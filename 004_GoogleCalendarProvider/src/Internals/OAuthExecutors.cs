@@ -17,7 +17,7 @@ namespace GoogleCalendarProvider {
 		public void Execute(HttpClientHelper context) {
 			HttpHeaderSet settings = context.getUri();
 			StringBuilder form = new StringBuilder();
-			if (ConnectionStringUtil.WJ(settings.getValue("grant_type"), "REFRESH")) {
+			if (ConnectionStringUtil.EqualsIgnoreCase(settings.getValue("grant_type"), "REFRESH")) {
 				Add(form, "refresh_token", Required(settings, "refreshToken", "OAuthRefreshToken"));
 				Add(form, "grant_type", "refresh_token");
 			} else {

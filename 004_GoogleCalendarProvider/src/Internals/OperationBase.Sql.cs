@@ -75,7 +75,7 @@ namespace GoogleCalendarProvider {
 		private static string[] Split(string path) { return path.Split(new char[] { '_', '/' }, StringSplitOptions.RemoveEmptyEntries); }
 
 		private static object JsonValue(CalendarQueryBuilder.ColumnValue value) {
-			if (string.IsNullOrEmpty(value.Value) || ConnectionStringUtil.WJ(value.Value, "null")) return null;
+			if (string.IsNullOrEmpty(value.Value) || ConnectionStringUtil.EqualsIgnoreCase(value.Value, "null")) return null;
 			int type = value.Column == null ? ColumnInfo.DATA_TYPE_VARCHAR : value.Column.GetDataType();
 			if (type == ColumnInfo.DATA_TYPE_BOOLEAN) return ConnectionStringUtil.WF(value.Value, false);
 			double d;

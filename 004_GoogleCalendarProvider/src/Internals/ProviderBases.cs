@@ -100,21 +100,21 @@ namespace GoogleCalendarProvider {
 			NativeConnection2 connection = DataConnection;
 			string r0 = Restriction(restrictions, 0), r1 = Restriction(restrictions, 1), r2 = Restriction(restrictions, 2);
 			DataTable table = new DataTable(collection);
-			if (ConnectionStringUtil.WJ(collection, SchemaCollectionNames.MetaDataCollections)) {
+			if (ConnectionStringUtil.EqualsIgnoreCase(collection, SchemaCollectionNames.MetaDataCollections)) {
 				table.Columns.Add("CollectionName"); table.Columns.Add("NumberOfRestrictions", typeof(int)); table.Columns.Add("NumberOfIdentifierParts", typeof(int));
 				foreach (string name in new string[] { SchemaCollectionNames.MetaDataCollections, SchemaCollectionNames.Tables, SchemaCollectionNames.Columns, SchemaCollectionNames.Procedures, SchemaCollectionNames.ProcedureParameters })
 					table.Rows.Add(name, name == SchemaCollectionNames.MetaDataCollections ? 0 : 3, 3);
-			} else if (ConnectionStringUtil.WJ(collection, SchemaCollectionNames.Tables)) {
+			} else if (ConnectionStringUtil.EqualsIgnoreCase(collection, SchemaCollectionNames.Tables)) {
 				table.Columns.Add("TABLE_CATALOG"); table.Columns.Add("TABLE_SCHEMA"); table.Columns.Add("TABLE_NAME"); table.Columns.Add("TABLE_TYPE"); table.Columns.Add("DESCRIPTION");
 				foreach (TableInfo t in connection.GetTables(r0, r1, r2)) table.Rows.Add(t.GetCatalogName(), t.GetSchemaName(), t.GetTableName(), t.GetTableType(), t.GetDescription());
-			} else if (ConnectionStringUtil.WJ(collection, SchemaCollectionNames.Columns)) {
+			} else if (ConnectionStringUtil.EqualsIgnoreCase(collection, SchemaCollectionNames.Columns)) {
 				table.Columns.Add("TABLE_CATALOG"); table.Columns.Add("TABLE_SCHEMA"); table.Columns.Add("TABLE_NAME"); table.Columns.Add("COLUMN_NAME");
 				table.Columns.Add("DATA_TYPE"); table.Columns.Add("ORDINAL_POSITION", typeof(int)); table.Columns.Add("IS_NULLABLE", typeof(bool)); table.Columns.Add("IS_KEY", typeof(bool)); table.Columns.Add("DESCRIPTION");
 				foreach (ColumnInfo c in connection.GetColumns(r0, r1, r2)) table.Rows.Add(c.GetCatalogName(), c.GetSchemaName(), c.GetTableName(), c.GetColumnName(), c.GetDataTypeName(), c.GetOrdinal(), c.GetIsNullable(), c.GetIsKey(), c.GetDescription());
-			} else if (ConnectionStringUtil.WJ(collection, SchemaCollectionNames.Procedures)) {
+			} else if (ConnectionStringUtil.EqualsIgnoreCase(collection, SchemaCollectionNames.Procedures)) {
 				table.Columns.Add("SPECIFIC_CATALOG"); table.Columns.Add("SPECIFIC_SCHEMA"); table.Columns.Add("SPECIFIC_NAME");
 				foreach (SpInfo p in connection.GetProcedures(r0, r1, r2)) table.Rows.Add(p.GetCatalogName(), p.GetSchemaName(), p.GetProcedureName());
-			} else if (ConnectionStringUtil.WJ(collection, SchemaCollectionNames.ProcedureParameters)) {
+			} else if (ConnectionStringUtil.EqualsIgnoreCase(collection, SchemaCollectionNames.ProcedureParameters)) {
 				table.Columns.Add("PARAMETER_NAME"); table.Columns.Add("DATA_TYPE", typeof(Type)); table.Columns.Add("PARAMETER_MODE");
 				foreach (SpParameterInfo p in connection.GetProcedureParameters(null, null, r0 ?? Restriction(restrictions, 2)))
 					table.Rows.Add(p.GetParameterName(), typeof(string), p.GetParamType() == 2 ? "INOUT" : p.GetParamType() == 4 || p.GetParamType() == 5 ? "OUT" : "IN");

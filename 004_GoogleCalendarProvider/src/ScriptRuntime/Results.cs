@@ -105,7 +105,7 @@ namespace GoogleCalendarProvider
 			if (rows != null)
 				foreach (HttpHeaderSet row in rows)
 					foreach (string name in row.getNames())
-						if (!columns.Exists(c => ConnectionStringUtil.WJ(c.GetColumnName(), name))) columns.Add(new ColumnInfo(name, ColumnInfo.DATA_TYPE_VARCHAR, 2000));
+						if (!columns.Exists(c => ConnectionStringUtil.EqualsIgnoreCase(c.GetColumnName(), name))) columns.Add(new ColumnInfo(name, ColumnInfo.DATA_TYPE_VARCHAR, 2000));
 			metadata = columns.ToArray();
 			this.rowsAffected = rowsAffected;
 		}

@@ -153,7 +153,7 @@ namespace GoogleCalendarProvider
 				foreach (ColumnInfo c in columns)
 				{
 					bool found = false;
-					foreach (ColumnInfo e in existing) if (ConnectionStringUtil.WJ(e.GetColumnName(), c.GetColumnAlias())) found = true;
+					foreach (ColumnInfo e in existing) if (ConnectionStringUtil.EqualsIgnoreCase(e.GetColumnName(), c.GetColumnAlias())) found = true;
 					if (!found) session.Run("ALTER TABLE " + session.QuoteName(table) + " ADD " + session.QuoteColumn(c.GetColumnAlias()) + " " + session.TypeName(c));
 				}
 			}

@@ -170,7 +170,7 @@ namespace GoogleCalendarProvider
 				ColumnInfo column = target == null ? null : target.ContainsName(name);
 				if (column == null && replaceColumns != null)
 					foreach (SqlColumnDefinition d in replaceColumns)
-						if (ConnectionStringUtil.WJ(d.ColumnName, name))
+						if (ConnectionStringUtil.EqualsIgnoreCase(d.ColumnName, name))
 							column = new ColumnInfo(name, ColumnFilter.DataType(d.DataType), ConnectionStringUtil.WM(d.ColumnSize, columns[i].GetColumnSize()));
 				metadata[i] = column == null ? columns[i] : MetaInfo.CreateFrom(i, columns[i].GetTableName(), columns[i].GetTableAlias(), name, name, column);
 			}
