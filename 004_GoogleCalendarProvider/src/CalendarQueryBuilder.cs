@@ -84,7 +84,7 @@ namespace GoogleCalendarProvider {
 					}
 					bool flag6 = this.statementType == EvdeFen.Sql.StatementType.INSERT && StringHelper2.EqualsIgnoreCase(text, "sendNotification");
 					if (flag6) {
-						this.parameters.Add(new QueryParam(columnInfo.GetExtraInfo("other:internalncolumname"), ConnectionStringUtil.mJ("" + ConnectionStringUtil.WF(value, false))));
+						this.parameters.Add(new QueryParam(columnInfo.GetExtraInfo("other:internalncolumname"), ConnectionStringUtil.mJ("" + ConnectionStringUtil.ParseBool(value, false))));
 					} else {
 						values.Add(new CalendarQueryBuilder.ColumnValue(text, value, columnInfo));
 					}

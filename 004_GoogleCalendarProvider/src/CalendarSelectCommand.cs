@@ -34,7 +34,7 @@ namespace GoogleCalendarProvider {
           lstCommaSeparatedColumns.Add(cName);
         } else if (!ConnectionStringUtil.isNullOrEmpty(cInfo.GetExtraInfo("other:isAggregate"))) {
           QueryHelper.AddExtraInfoColumn(cInfo, qspRequestVariables, cInfo.GetExtraInfo("other:aggregate"), "aggregatexpaths#", "aggregatenames#");
-        } else if (ConnectionStringUtil.toBoolean(cInfo.GetExtraInfo("other:mirrorvalue"), false)) {
+        } else if (ConnectionStringUtil.ParseBool(cInfo.GetExtraInfo("other:mirrorvalue"), false)) {
           QueryHelper.CollectExtraInfoValue(cInfo, qspRequestVariables, mspColumns, "other:mirrorvalue");
         } else if (!ConnectionStringUtil.isNullOrEmpty(internalName)) {
           QueryHelper.CollectLowerExtraInfo(cInfo, mspInternalColumns, "other:internalncolumname");

@@ -239,9 +239,9 @@ namespace GoogleCalendarProvider
             string columnName = null;
             string tableName = null;
             string schemaName = null;
-            // A query is in pseudo-column mode when it filters IsPseudoColumn to a value WF reads
+            // A query is in pseudo-column mode when it filters IsPseudoColumn to a value ParseBool reads
             // as true. In that mode the column listings return only pseudo columns.
-            bool pseudoColumns = ConnectionStringUtil.WF(GetCriteriaValue(select, "IsPseudoColumn", parameters), false);
+            bool pseudoColumns = ConnectionStringUtil.ParseBool(GetCriteriaValue(select, "IsPseudoColumn", parameters), false);
             string catalogName = GetCriteriaValue(select, "CatalogName", parameters);
             // With matchPattern true, FindCriteriaValue returns the raw LIKE pattern, if there is
             // one, for each of these three columns. The pattern is kept in a field so it can be
@@ -315,7 +315,7 @@ namespace GoogleCalendarProvider
                 else if (ConnectionStringUtil.EqualsIgnoreCase("sys_tablecolumns", select.GetTableName()))
                 {
                     string isKeyValue = GetCriteriaValue(select, "IsKey", parameters);
-                    bool isKey = ConnectionStringUtil.WF(isKeyValue, false);
+                    bool isKey = ConnectionStringUtil.ParseBool(isKeyValue, false);
                     // keyMode 3 keeps only key columns and takes its data from the key-column
                     // fetch. keyMode 1 reads the full column list.
                     rows = ListColumnRows(catalogName, schemaName, tableName, columnName, isKey ? 3 : 1, pseudoColumns, tableColumnMappings);
@@ -323,7 +323,7 @@ namespace GoogleCalendarProvider
                 else if (ConnectionStringUtil.EqualsIgnoreCase("sys_viewcolumns", select.GetTableName()))
                 {
                     string isKeyValue = GetCriteriaValue(select, "IsKey", parameters);
-                    bool isKey = ConnectionStringUtil.WF(isKeyValue, false);
+                    bool isKey = ConnectionStringUtil.ParseBool(isKeyValue, false);
                     rows = ListColumnRows(catalogName, schemaName, tableName, columnName, isKey ? 3 : 1, pseudoColumns, viewColumnMappings);
                 }
                 else if (ConnectionStringUtil.EqualsIgnoreCase("sys_indexes", select.GetTableName()))
@@ -357,7 +357,7 @@ namespace GoogleCalendarProvider
                 else if (ConnectionStringUtil.EqualsIgnoreCase("sys_keycolumns", select.GetTableName()))
                 {
                     string isForeignKeyValue = GetCriteriaValue(select, "IsForeignKey", parameters);
-                    bool isForeignKey = ConnectionStringUtil.WF(isForeignKeyValue, false);
+                    bool isForeignKey = ConnectionStringUtil.ParseBool(isForeignKeyValue, false);
                     // Key modes: 2 is primary plus foreign keys, 3 is primary keys only, 4 is
                     // foreign keys only. IsForeignKey is checked first, so it wins when both are
                     // true.
@@ -369,7 +369,7 @@ namespace GoogleCalendarProvider
                     else
                     {
                         string isKeyValue = GetCriteriaValue(select, "IsKey", parameters);
-                        bool isKey = ConnectionStringUtil.WF(isKeyValue, false);
+                        bool isKey = ConnectionStringUtil.ParseBool(isKeyValue, false);
                         if (isKey)
                         {
                             keyMode = 3;
@@ -680,7 +680,7 @@ namespace GoogleCalendarProvider
                             // A row counts as failed unless Success reads as true. A failure with
                             // no message gets no Message. A failure with a message but no status
                             // code shows just FAILED, and otherwise "code:message".
-                            if (!ConnectionStringUtil.WF(result.bb("Success"), false))
+                            if (!ConnectionStringUtil.ParseBool(result.bb("Success"), false))
                             {
                                 string message = result.bb("ErrorMessage");
                                 string statusCode = result.bb("ErrorStatusCode");
@@ -1003,7 +1003,7 @@ namespace GoogleCalendarProvider
             {
                 HttpHeaderSet row = RowFactory.CreateRow();
                 EvdeFen.Sql.ColumnInfo column = columns.GetColumnAt(i);
-                bool isPseudoColumn = ConnectionStringUtil.WF(column.GetExtraInfo("IsPseudoColumn"), false);
+                bool isPseudoColumn = ConnectionStringUtil.ParseBool(column.GetExtraInfo("IsPseudoColumn"), false);
                 // With pseudoColumns on, only pseudo columns are returned. With it off, pseudo
                 // columns are hidden unless the setting allows them.
                 if (pseudoColumns)
@@ -1078,7 +1078,7 @@ namespace GoogleCalendarProvider
                     row.st("PrimaryKeyName", column.GetExtraInfo("PrimaryKeyName"));
                 }
 
-                bool isArray = ConnectionStringUtil.WF(column.GetExtraInfo("IsArray"), false);
+                bool isArray = ConnectionStringUtil.ParseBool(column.GetExtraInfo("IsArray"), false);
                 row.st("IsArray", isArray ? "true" : "false");
                 row.st("IsPseudoColumn", isPseudoColumn ? "true" : "false");
                 if (column.GetPrecision() > -1)
@@ -1275,7 +1275,7 @@ namespace GoogleCalendarProvider
                 row.st("NumbericScale", info.GetScale() + "");
                 row.st("IsNullable", info.GetIsNullable() + "");
                 row.st("IsRequired", info.GetIsRequired() + "");
-                bool isArray = ConnectionStringUtil.WF(info.GetExtraInfo("IsArray"), false);
+                bool isArray = ConnectionStringUtil.ParseBool(info.GetExtraInfo("IsArray"), false);
                 row.st("IsArray", isArray ? "true" : "false");
                 row.st("Description", info.GetDescription());
                 row.st("Ordinal", info.GetOrdinal() + "");
@@ -2450,7 +2450,7 @@ namespace GoogleCalendarProvider
             // When no type is passed, the row's own type is used. Views default to not updateable
             // and everything else to updateable, unless IsUpdateable extra info says otherwise.
             bool defaultValue = !ConnectionStringUtil.EqualsIgnoreCase("VIEW", tableType);
-            return ConnectionStringUtil.WF(info.GetExtraInfo("IsUpdateable"), defaultValue) ? "true" : "false";
+            return ConnectionStringUtil.ParseBool(info.GetExtraInfo("IsUpdateable"), defaultValue) ? "true" : "false";
         }
 
         private static string[] GetSupportedOperators()

@@ -1561,7 +1561,7 @@ namespace GoogleCalendarProvider {
         try {
           // Columns flagged IsPseudoColumn are written as <input> after all regular <attr>
           // elements. A flag that cannot be parsed counts as false.
-          am = ConnectionStringUtil.WF(ak.GetExtraInfo("IsPseudoColumn"), false);
+          am = ConnectionStringUtil.ParseBool(ak.GetExtraInfo("IsPseudoColumn"), false);
         } catch (Exception) {
         }
 
@@ -1706,7 +1706,7 @@ namespace GoogleCalendarProvider {
       string q = h.bb(m);
       // The value is copied only when the column's flag l parses as true and the header has a
       // non-empty value.
-      bool s = !ConnectionStringUtil.WF(b.GetExtraInfo(l), false) || ConnectionStringUtil.IsNullOrEmpty(q);
+      bool s = !ConnectionStringUtil.ParseBool(b.GetExtraInfo(l), false) || ConnectionStringUtil.IsNullOrEmpty(q);
       if (!s) {
         k.H(m.ToLower(), h.bb(m));
       }

@@ -90,7 +90,7 @@ namespace GoogleCalendarProvider
             try
             {
                 {
-                    persistConnection = GoogleCalendarProvider.ConnectionStringUtil.WF(b.bb("followredirects"), true);
+                    persistConnection = GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.bb("followredirects"), true);
                     String urlValue;
                     String currentUrl = targetUrl;
                     if (currentUrl == null) {
@@ -151,7 +151,7 @@ namespace GoogleCalendarProvider
             SetHttpVersion(b.bb(""));
             SetTransferDataLimit(b.bb("TransferDataLimit"));
             SetIfModifiedSince(b.bb("ifmodifiedsince"));
-            SetFollowRedirects(GoogleCalendarProvider.ConnectionStringUtil.WF(b.bb("followredirects"), followRedirects));
+            SetFollowRedirects(GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.bb("followredirects"), followRedirects));
             SetAcceptHeader(b.bb("accept"));
             SetReferer(b.bb("referer"));
             SetLocalFile(b.bb("localfile"));
@@ -176,8 +176,8 @@ namespace GoogleCalendarProvider
             {
                 SetLogFile(b.bb("logfile"));
                 SetVerbosity(b.bb("verbosity"));
-                SetHideRequest(GoogleCalendarProvider.ConnectionStringUtil.WF(b.bb("hidingrequest"), false));
-                SetHideResponse(GoogleCalendarProvider.ConnectionStringUtil.WF(b.bb("hidingreponse"), false));
+                SetHideRequest(GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.bb("hidingrequest"), false));
+                SetHideResponse(GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.bb("hidingreponse"), false));
                 this.SetConnectionId(b.bb("connectionid"));
                 String sensitiveParams;
                 if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(sensitiveParams = b.bb("sensitiveurlparams")))) {
@@ -195,7 +195,7 @@ namespace GoogleCalendarProvider
             if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.bb("charset"))))
                 this.SetCharset(b.bb("charset"));
             if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.bb("retryoncommonerror"))))
-                SetRetryOnCommonError(GoogleCalendarProvider.ConnectionStringUtil.WF(b.bb("retryoncommonerror"), true));
+                SetRetryOnCommonError(GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.bb("retryoncommonerror"), true));
             if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.bb("platformerrors"))))
             {
                 String[] strs = GoogleCalendarProvider.ConnectionStringUtil.II(b.bb("platformerrors"), true);
@@ -207,9 +207,9 @@ namespace GoogleCalendarProvider
             }
             ApplyRetrySettings(b);
             if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.bb("encodingsensitivepostdata"))))
-                SetEncodeSensitivePostData(GoogleCalendarProvider.ConnectionStringUtil.WF(b.bb("encodingsensitivepostdata"), false));
+                SetEncodeSensitivePostData(GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.bb("encodingsensitivepostdata"), false));
             this.postData = b.bb("");
-            isByteData = GoogleCalendarProvider.ConnectionStringUtil.WF(b.bb("__httpTestFileIsByteData"), isByteData);
+            isByteData = GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.bb("__httpTestFileIsByteData"), isByteData);
             {
                 String testFile;
                 String testRules;
@@ -317,15 +317,15 @@ namespace GoogleCalendarProvider
                             this.AddConfigLine("RecordToFile=\"" + recFile + "\"");
                         }
                     }
-                    if (GoogleCalendarProvider.ConnectionStringUtil.WF(b.bb("UseInternalSecurityAPI"), false))
+                    if (GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.bb("UseInternalSecurityAPI"), false))
                     {
                         this.AddConfigLine("UseInternalSecurityAPI=true");
                     }
-                    else if (GoogleCalendarProvider.ConnectionStringUtil.WF(b.bb("UseManagedSecurityAPI"), false))
+                    else if (GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.bb("UseManagedSecurityAPI"), false))
                     {
                         this.AddConfigLine("UseManagedSecurityAPI=true");
                     }
-                    if (GoogleCalendarProvider.ConnectionStringUtil.WF(b.bb("UsePlatformHTTP"), false))
+                    if (GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.bb("UsePlatformHTTP"), false))
                     {
                         this.AddConfigLine("UsePlatformHTTPClient=true");
                     }
@@ -333,15 +333,15 @@ namespace GoogleCalendarProvider
                     {
                         this.AddConfigLine("SSLEnabledProtocols=" + b.bb("SSLEnabledProtocols"));
                     }
-                    if (GoogleCalendarProvider.ConnectionStringUtil.WF(b.bb("PreAuthenticate"), false))
+                    if (GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.bb("PreAuthenticate"), false))
                     {
                         this.AddConfigLine("PreAuthenticate=true");
                     }
                     if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.bb("PostDataAfterNegotiate"))))
                     {
-                        this.AddConfigLine("PostDataAfterNegotiate=" + GoogleCalendarProvider.ConnectionStringUtil.WF(b.bb("PostDataAfterNegotiate"), true));
+                        this.AddConfigLine("PostDataAfterNegotiate=" + GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.bb("PostDataAfterNegotiate"), true));
                     }
-                    this.AddConfigLine("AlwaysFireStartTransfer=" + GoogleCalendarProvider.ConnectionStringUtil.WF(b.bb("AlwaysFireStartTransfer"), true));
+                    this.AddConfigLine("AlwaysFireStartTransfer=" + GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.bb("AlwaysFireStartTransfer"), true));
                 }
             }
         }

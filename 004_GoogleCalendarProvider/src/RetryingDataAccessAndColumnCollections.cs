@@ -1136,7 +1136,7 @@ namespace GoogleCalendarProvider
 					while (enumerator.MoveNext())
 					{
 						ColumnInfo current = enumerator.Current;
-						if (ConnectionStringUtil.WF(current.GetExtraInfo("IsPseudoColumn"), false))
+						if (ConnectionStringUtil.ParseBool(current.GetExtraInfo("IsPseudoColumn"), false))
 						{
 							// Pseudo columns with no table name are grouped under tableAlias.
 							// Because tableAlias was defaulted to "" above, the call to ToUpper
@@ -1281,7 +1281,7 @@ namespace GoogleCalendarProvider
 			bool result;
 			try
 			{
-				result = !ConnectionStringUtil.WF(t.GetExtraInfo("IsPseudoColumn"), false);
+				result = !ConnectionStringUtil.ParseBool(t.GetExtraInfo("IsPseudoColumn"), false);
 			}
 			catch (Exception)
 			{

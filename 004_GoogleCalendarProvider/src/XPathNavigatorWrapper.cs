@@ -95,7 +95,7 @@ namespace GoogleCalendarProvider {
 		{
 			// The navigator answers a "HasXPath=" query as text, which is read as a boolean
 			// defaulting to false.
-			return ConnectionStringUtil.WF(((NodeNavigator) Wrapped).sJ("HasXPath=" + xpath), false);
+			return ConnectionStringUtil.ParseBool(((NodeNavigator) Wrapped).sJ("HasXPath=" + xpath), false);
 		}
 
 		public virtual string GetDocumentName()

@@ -38,7 +38,7 @@ namespace GoogleCalendarProvider {
 			bool isKey, bool isNullable, string hidden, string description, string reference, string defaultValue, bool isReadonly, global::SharePointProvider.RequestParameters extra, bool isAutoIncrement) {
 			int dataType = DataType(typeName);
 			return new ColumnInfo(ordinal, null, catalog, schema, table, table, name, name, dataType, ConnectionStringUtil.WM(size, 0), 0, 0, typeName,
-				false, false, ConnectionStringUtil.WF(hidden, false), isNullable, isReadonly, isKey, isAutoIncrement, description, reference, extra);
+				false, false, ConnectionStringUtil.ParseBool(hidden, false), isNullable, isReadonly, isKey, isAutoIncrement, description, reference, extra);
 		}
 
 		/// <summary>A column of a metadata table as B makes it, with extra information.</summary>
@@ -77,8 +77,8 @@ namespace GoogleCalendarProvider {
 				if (name.StartsWith("other:") || name == "ispseudocolumn") extra.Add(name, row.getValue(name));
 			string typeName = row.getValue("DataTypeName") ?? "string";
 			return new ColumnInfo(ordinal, null, "EvdeFen", "GoogleCalendar", table, table, row.getValue("ColumnName"), row.getValue("ColumnName"), DataType(typeName), 2000, 0, 0, typeName,
-				false, false, false, ConnectionStringUtil.WF(row.getValue("IsNullable"), true), ConnectionStringUtil.WF(row.getValue("IsReadOnly"), false),
-				ConnectionStringUtil.WF(row.getValue("IsKey"), false), false, row.getValue("Description"), null, extra);
+				false, false, false, ConnectionStringUtil.ParseBool(row.getValue("IsNullable"), true), ConnectionStringUtil.ParseBool(row.getValue("IsReadOnly"), false),
+				ConnectionStringUtil.ParseBool(row.getValue("IsKey"), false), false, row.getValue("Description"), null, extra);
 		}
 
 		internal static int DataType(string typeName) {

@@ -437,7 +437,7 @@ namespace GoogleCalendarProvider {
 		private static object Convert(string text, int dataType) {
 			if (text == null) return null;
 			switch (dataType) {
-				case ColumnInfo.DATA_TYPE_BOOLEAN: return ConnectionStringUtil.WF(text, false);
+				case ColumnInfo.DATA_TYPE_BOOLEAN: return ConnectionStringUtil.ParseBool(text, false);
 				case ColumnInfo.DATA_TYPE_INTEGER: { int i; return int.TryParse(text, NumberStyles.Integer, CultureInfo.InvariantCulture, out i) ? (object)i : text; }
 				case ColumnInfo.DATA_TYPE_BIGINT: { long l; return long.TryParse(text, NumberStyles.Integer, CultureInfo.InvariantCulture, out l) ? (object)l : text; }
 				case ColumnInfo.DATA_TYPE_DOUBLE: case ColumnInfo.DATA_TYPE_FLOAT: { double d; return double.TryParse(text, NumberStyles.Float, CultureInfo.InvariantCulture, out d) ? (object)d : text; }

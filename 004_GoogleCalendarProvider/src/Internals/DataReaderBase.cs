@@ -129,7 +129,7 @@ namespace GoogleCalendarProvider {
 
 		private T As<T>(int ordinal) { return (T)System.Convert.ChangeType(GetValue(ordinal), typeof(T), CultureInfo.InvariantCulture); }
 
-		public override bool GetBoolean(int ordinal) { object v = GetValue(ordinal); return v is bool ? (bool)v : ConnectionStringUtil.WF(System.Convert.ToString(v, CultureInfo.InvariantCulture), false); }
+		public override bool GetBoolean(int ordinal) { object v = GetValue(ordinal); return v is bool ? (bool)v : ConnectionStringUtil.ParseBool(System.Convert.ToString(v, CultureInfo.InvariantCulture), false); }
 		public override byte GetByte(int ordinal) { return As<byte>(ordinal); }
 		public override char GetChar(int ordinal) { object v = GetValue(ordinal); return v is string ? ((string)v)[0] : As<char>(ordinal); }
 		public override DateTime GetDateTime(int ordinal) { object v = GetValue(ordinal); return v is DateTime ? (DateTime)v : DateTime.Parse(System.Convert.ToString(v, CultureInfo.InvariantCulture), CultureInfo.InvariantCulture); }

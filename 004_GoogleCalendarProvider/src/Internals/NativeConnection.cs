@@ -53,7 +53,7 @@ namespace GoogleCalendarProvider {
 		/// <summary>The data-access chain, made on first use (with the enhanced SQL layer unless SupportEnhancedSQL is false).</summary>
 		public IDataAccess GetDataAccess() {
 			if (dataAccess == null)
-				dataAccess = ProviderConfig.CreateDataAccess(this, ConnectionStringUtil.WF(GetConnectionProperty("supportenhancedsql"), true) ? DataAccessOptions.EnhancedQuery : DataAccessOptions.Default);
+				dataAccess = ProviderConfig.CreateDataAccess(this, ConnectionStringUtil.ParseBool(GetConnectionProperty("supportenhancedsql"), true) ? DataAccessOptions.EnhancedQuery : DataAccessOptions.Default);
 			return dataAccess;
 		}
 
@@ -101,7 +101,7 @@ namespace GoogleCalendarProvider {
 		}
 
 		/// <summary>Whether queries are passed to the source as they are (QueryPassthrough).</summary>
-		public bool JR() { return ConnectionStringUtil.WF(GetConnectionProperty("querypassthrough"), false); }
+		public bool JR() { return ConnectionStringUtil.ParseBool(GetConnectionProperty("querypassthrough"), false); }
 
 		/// <summary>The tables and, when asked, the views of a name.</summary>
 		public TableCollection r(string catalog, string schema, string table, bool withViews) {
@@ -122,7 +122,7 @@ namespace GoogleCalendarProvider {
 		public bool Rj(DbOptions option, bool defaultValue) { return ProviderConfig.OptionsBuilder.GetConfigAsBoolean(option, defaultValue); }
 		public string ii(DbOptions option) { string[] values = ProviderConfig.OptionsBuilder.GetConfigAsStringArray(option, null); return values == null ? null : string.Join(",", values); }
 		public object ij(DbOptions option) { return ProviderConfig.OptionsBuilder.GetConfigAsObject(option); }
-		public bool Rk(string name, bool defaultValue) { return ConnectionStringUtil.WF(GetConnectionProperty(name), defaultValue); }
+		public bool Rk(string name, bool defaultValue) { return ConnectionStringUtil.ParseBool(GetConnectionProperty(name), defaultValue); }
 
 		/// <summary>Whether the provider supports a feature (ProviderSettings.GetSupportedFeatures).</summary>
 		public bool iy(string feature) { return ("," + ProviderSettings.GetSupportedFeatures()).IndexOf("," + feature + ",", StringComparison.OrdinalIgnoreCase) >= 0; }

@@ -77,7 +77,7 @@ namespace GoogleCalendarProvider {
 		private static object JsonValue(CalendarQueryBuilder.ColumnValue value) {
 			if (string.IsNullOrEmpty(value.Value) || ConnectionStringUtil.EqualsIgnoreCase(value.Value, "null")) return null;
 			int type = value.Column == null ? ColumnInfo.DATA_TYPE_VARCHAR : value.Column.GetDataType();
-			if (type == ColumnInfo.DATA_TYPE_BOOLEAN) return ConnectionStringUtil.WF(value.Value, false);
+			if (type == ColumnInfo.DATA_TYPE_BOOLEAN) return ConnectionStringUtil.ParseBool(value.Value, false);
 			double d;
 			if ((type == ColumnInfo.DATA_TYPE_INTEGER || type == ColumnInfo.DATA_TYPE_BIGINT || type == ColumnInfo.DATA_TYPE_DOUBLE || type == ColumnInfo.DATA_TYPE_DECIMAL)
 				&& double.TryParse(value.Value, NumberStyles.Float, CultureInfo.InvariantCulture, out d)) return d;
