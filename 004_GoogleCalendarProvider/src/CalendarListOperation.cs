@@ -6,8 +6,8 @@ namespace GoogleCalendarProvider {
 		private string nextPageToken = "";
 		public void HandleRecord(HttpHeaderSet record)
         {
-			this.nextPageToken = record.bb("rows@next");
-			string text = record.bb("summary");
+			this.nextPageToken = record.getValue("rows@next");
+			string text = record.getValue("summary");
 			bool flag = text == null;
 			if (flag) {
 			}
@@ -27,7 +27,7 @@ namespace GoogleCalendarProvider {
 				else {
 					this.calendarNames.Add(text.ToLower());
 				}
-				string text2 = record.bb("id");
+				string text2 = record.getValue("id");
 				this.b.dW().bO("*");
 				this.b.Xb("TableName", text);
 				this.b.Xb("calendarid", text2);

@@ -14,7 +14,7 @@ namespace GoogleCalendarProvider {
 			this.dqz.st("postdata", this.Q(this.dra.BuildColumnValues(this.F.GetStatement().GetColumns())));
 			this.dqz.st("url", "https://www.googleapis.com/calendar/v3" + this.dra.BuildQueryString());
 			this.dqz.st("requesttype", "POST");
-			bool flag = !ConnectionStringUtil.IsNullOrEmpty(this.dqz.bb("repeatElementXPath"));
+			bool flag = !ConnectionStringUtil.IsNullOrEmpty(this.dqz.getValue("repeatElementXPath"));
 			if (!flag) {
 				this.dqz.st("repeatElementXPath", "/json");
 			}

@@ -398,7 +398,7 @@ namespace GoogleCalendarProvider
                     for (int i = 0; i < properties.g(); ++i)
                     {
                         HttpHeaderSet property = properties.f(i);
-                        String name = ConnectionStringUtil.mJ(property.bb("PropertyName"));
+                        String name = ConnectionStringUtil.mJ(property.getValue("PropertyName"));
                         // The RTK and OAuth client credentials are skipped, so their Value column
                         // is left as the descriptor table supplies it and the connection's actual
                         // value is never copied in.
@@ -674,16 +674,16 @@ namespace GoogleCalendarProvider
                             HttpHeaderSet result = enumerator.Current;
                             HttpHeaderSet row = RowFactory.CreateRow();
                             // When no key column is found, the row's Id field is used.
-                            row.st("Id", result.bb(ConnectionStringUtil.IsNullOrEmpty(keyColumn) ? "Id" : keyColumn));
+                            row.st("Id", result.getValue(ConnectionStringUtil.IsNullOrEmpty(keyColumn) ? "Id" : keyColumn));
                             row.st("Batch", batch);
                             row.st("Operation", operation);
                             // A row counts as failed unless Success reads as true. A failure with
                             // no message gets no Message. A failure with a message but no status
                             // code shows just FAILED, and otherwise "code:message".
-                            if (!ConnectionStringUtil.ParseBool(result.bb("Success"), false))
+                            if (!ConnectionStringUtil.ParseBool(result.getValue("Success"), false))
                             {
-                                string message = result.bb("ErrorMessage");
-                                string statusCode = result.bb("ErrorStatusCode");
+                                string message = result.getValue("ErrorMessage");
+                                string statusCode = result.getValue("ErrorStatusCode");
                                 if (!ConnectionStringUtil.IsNullOrEmpty(message))
                                 {
                                     String text = ConnectionStringUtil.IsNullOrEmpty(statusCode) ? "FAILED" : statusCode + ":" + message;
@@ -2083,7 +2083,7 @@ namespace GoogleCalendarProvider
                 while (enumerator.MoveNext())
                 {
                     HttpHeaderSet row = enumerator.Current;
-                    string cell = row.bb(columnName);
+                    string cell = row.getValue(columnName);
                     if (cell == null)
                     {
                         continue;

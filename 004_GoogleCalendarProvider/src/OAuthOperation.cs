@@ -4,24 +4,24 @@ namespace GoogleCalendarProvider {
 	internal class OAuthOperation : OperationBase, Document, IResultHandler {
 		public void HandleRecord(HttpHeaderSet record)
         {
-			bool flag = !ConnectionStringUtil.IsNullOrEmpty(record.bb("authtoken"));
+			bool flag = !ConnectionStringUtil.IsNullOrEmpty(record.getValue("authtoken"));
 			if (flag) {
-				record.st("OAuthAccessToken", record.bb("authtoken"));
+				record.st("OAuthAccessToken", record.getValue("authtoken"));
 				record.bO("ggl:authtoken");
 			}
-			flag = !ConnectionStringUtil.IsNullOrEmpty(record.bb("refresh_token"));
+			flag = !ConnectionStringUtil.IsNullOrEmpty(record.getValue("refresh_token"));
 			if (flag) {
-				record.st("OAuthRefreshToken", record.bb("refresh_token"));
+				record.st("OAuthRefreshToken", record.getValue("refresh_token"));
 				record.bO("ggl:refresh_token");
 			}
-			flag = !ConnectionStringUtil.IsNullOrEmpty(record.bb("expires_in"));
+			flag = !ConnectionStringUtil.IsNullOrEmpty(record.getValue("expires_in"));
 			if (flag) {
-				record.st("ExpiresIn", record.bb("expires_in"));
+				record.st("ExpiresIn", record.getValue("expires_in"));
 				record.bO("ggl:expires_in");
 			}
-			flag = !ConnectionStringUtil.IsNullOrEmpty(record.bb("url"));
+			flag = !ConnectionStringUtil.IsNullOrEmpty(record.getValue("url"));
 			if (flag) {
-				record.st("URL", record.bb("url"));
+				record.st("URL", record.getValue("url"));
 				record.bO("ggl:url");
 			}
 			this.b.du();
@@ -65,45 +65,45 @@ namespace GoogleCalendarProvider {
 		}
 		private void ApplyAuthSettings(HttpHeaderSet settings)
         {
-			bool flag = !ConnectionStringUtil.IsNullOrEmpty(settings.bb("AuthMode"));
+			bool flag = !ConnectionStringUtil.IsNullOrEmpty(settings.getValue("AuthMode"));
 			if (flag) {
-				settings.st("authmode", settings.bb("AuthMode").ToUpper());
+				settings.st("authmode", settings.getValue("AuthMode").ToUpper());
 			}
-			flag = !ConnectionStringUtil.IsNullOrEmpty(settings.bb("Scope"));
+			flag = !ConnectionStringUtil.IsNullOrEmpty(settings.getValue("Scope"));
 			if (flag) {
-				settings.st("scope", settings.bb("Scope"));
+				settings.st("scope", settings.getValue("Scope"));
 			}
-			flag = !ConnectionStringUtil.IsNullOrEmpty(settings.bb("CallbackURL"));
+			flag = !ConnectionStringUtil.IsNullOrEmpty(settings.getValue("CallbackURL"));
 			if (flag) {
-				settings.st("redirect_uri", settings.bb("CallbackURL"));
+				settings.st("redirect_uri", settings.getValue("CallbackURL"));
 			}
-			flag = !ConnectionStringUtil.IsNullOrEmpty(settings.bb("ApprovalPrompt"));
+			flag = !ConnectionStringUtil.IsNullOrEmpty(settings.getValue("ApprovalPrompt"));
 			if (flag) {
-				settings.st("approval_prompt", settings.bb("ApprovalPrompt").ToUpper());
+				settings.st("approval_prompt", settings.getValue("ApprovalPrompt").ToUpper());
 			}
-			flag = !ConnectionStringUtil.IsNullOrEmpty(settings.bb("ResponseType"));
+			flag = !ConnectionStringUtil.IsNullOrEmpty(settings.getValue("ResponseType"));
 			if (flag) {
-				settings.st("response_type", settings.bb("ResponseType").ToUpper());
+				settings.st("response_type", settings.getValue("ResponseType").ToUpper());
 			}
-			flag = !ConnectionStringUtil.IsNullOrEmpty(settings.bb("AccessType"));
+			flag = !ConnectionStringUtil.IsNullOrEmpty(settings.getValue("AccessType"));
 			if (flag) {
-				settings.st("access_type", settings.bb("AccessType").ToUpper());
+				settings.st("access_type", settings.getValue("AccessType").ToUpper());
 			}
-			flag = !ConnectionStringUtil.IsNullOrEmpty(settings.bb("authmode"));
+			flag = !ConnectionStringUtil.IsNullOrEmpty(settings.getValue("authmode"));
 			if (flag) {
-				string text = settings.bb("authmode");
+				string text = settings.getValue("authmode");
 				bool flag2 = StringHelper2.EqualsIgnoreCase(text, "APP");
 				if (flag2) {
 					settings.st("access_type", "OFFLINE");
 				}
 			}
-			flag = !ConnectionStringUtil.IsNullOrEmpty(settings.bb("OAuthRefreshToken"));
+			flag = !ConnectionStringUtil.IsNullOrEmpty(settings.getValue("OAuthRefreshToken"));
 			if (flag) {
-				settings.st("refreshToken", settings.bb("OAuthRefreshToken"));
+				settings.st("refreshToken", settings.getValue("OAuthRefreshToken"));
 			}
-			flag = !ConnectionStringUtil.IsNullOrEmpty(settings.bb("Verifier"));
+			flag = !ConnectionStringUtil.IsNullOrEmpty(settings.getValue("Verifier"));
 			if (flag) {
-				settings.st("code", settings.bb("Verifier"));
+				settings.st("code", settings.getValue("Verifier"));
 			}
 		}
 	}

@@ -286,7 +286,7 @@ namespace GoogleCalendarProvider {
 
       // PageSize from the connection is copied only when the header set does not already have one,
       // so an existing value wins.
-      ag = !ConnectionStringUtil.IsNullOrEmpty(b.bb("PageSize")) || ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("PageSize"));
+      ag = !ConnectionStringUtil.IsNullOrEmpty(b.getValue("PageSize")) || ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("PageSize"));
       if (!ag) {
         b.st("PageSize", h.GetConnectionProperty("PageSize"));
       }
@@ -1582,7 +1582,7 @@ namespace GoogleCalendarProvider {
           string @as = "NULL";
           try {
             // A header value that cannot be read is written as "NULL".
-            @as = k.bb(ap);
+            @as = k.getValue(ap);
           } catch (KeywordException) {
           }
 
@@ -1703,12 +1703,12 @@ namespace GoogleCalendarProvider {
 
     public static void CollectExtraInfoValue(ColumnInfo b, HttpHeaderSet h, ObjectDictionary k, string l) {
       string m = b.GetColumnName();
-      string q = h.bb(m);
+      string q = h.getValue(m);
       // The value is copied only when the column's flag l parses as true and the header has a
       // non-empty value.
       bool s = !ConnectionStringUtil.ParseBool(b.GetExtraInfo(l), false) || ConnectionStringUtil.IsNullOrEmpty(q);
       if (!s) {
-        k.H(m.ToLower(), h.bb(m));
+        k.H(m.ToLower(), h.getValue(m));
       }
     }
 

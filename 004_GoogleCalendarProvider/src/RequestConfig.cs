@@ -90,7 +90,7 @@ namespace GoogleCalendarProvider
             try
             {
                 {
-                    persistConnection = GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.bb("followredirects"), true);
+                    persistConnection = GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.getValue("followredirects"), true);
                     String urlValue;
                     String currentUrl = targetUrl;
                     if (currentUrl == null) {
@@ -98,14 +98,14 @@ namespace GoogleCalendarProvider
                             SetTargetUrl(urlValue);
                         }
                     }
-                    connectionPoolKey = b.bb("connectionpoolkey");
-                    SetUserAgent(b.bb("useragent"));
+                    connectionPoolKey = b.getValue("connectionpoolkey");
+                    SetUserAgent(b.getValue("useragent"));
                     ApplyHeadersAndCookies(b);
                     ApplyTransferSettings(b);
                     ApplyAuthSettings(b);
                     ApplyLoggingSettings(b);
                     ApplyBodySettings(b);
-                    SetTimeout(GoogleCalendarProvider.ConnectionStringUtil.WM(b.bb("timeout"), timeout));
+                    SetTimeout(GoogleCalendarProvider.ConnectionStringUtil.WM(b.getValue("timeout"), timeout));
                     ApplyProxySettings(b);
                     ApplyFirewallSettings(b);
                     ApplyInternalConfig(b);
@@ -140,47 +140,47 @@ namespace GoogleCalendarProvider
         }
         void ApplyTransferSettings(HttpHeaderSet b)
         {
-            SetSslCert(b.bb("sslcert"));
-            SetLocalHost(b.bb("localhost"));
-            SetSslClientCert(b.bb("SSLClientCert"));
-            SetSslClientCertPassword(b.bb("SSLClientCertPassword"));
-            SetSslClientCertSubject(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.bb("SSLClientCertSubject")) ? "*" : b.bb("SSLClientCertSubject"));
-            SetSslClientCertType(b.bb("SSLClientCertType"));
-            if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.bb("contenttype"))))
-                SetContentType(b.bb("contenttype"));
-            SetHttpVersion(b.bb(""));
-            SetTransferDataLimit(b.bb("TransferDataLimit"));
-            SetIfModifiedSince(b.bb("ifmodifiedsince"));
-            SetFollowRedirects(GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.bb("followredirects"), followRedirects));
-            SetAcceptHeader(b.bb("accept"));
-            SetReferer(b.bb("referer"));
-            SetLocalFile(b.bb("localfile"));
-            SetContentEncoding(b.bb("contentencoding"));
-            SetHttpInBufferSize(GoogleCalendarProvider.ConnectionStringUtil.WM(b.bb("HttpInBufferSize"), httpInBufferSize));
+            SetSslCert(b.getValue("sslcert"));
+            SetLocalHost(b.getValue("localhost"));
+            SetSslClientCert(b.getValue("SSLClientCert"));
+            SetSslClientCertPassword(b.getValue("SSLClientCertPassword"));
+            SetSslClientCertSubject(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.getValue("SSLClientCertSubject")) ? "*" : b.getValue("SSLClientCertSubject"));
+            SetSslClientCertType(b.getValue("SSLClientCertType"));
+            if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.getValue("contenttype"))))
+                SetContentType(b.getValue("contenttype"));
+            SetHttpVersion(b.getValue(""));
+            SetTransferDataLimit(b.getValue("TransferDataLimit"));
+            SetIfModifiedSince(b.getValue("ifmodifiedsince"));
+            SetFollowRedirects(GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.getValue("followredirects"), followRedirects));
+            SetAcceptHeader(b.getValue("accept"));
+            SetReferer(b.getValue("referer"));
+            SetLocalFile(b.getValue("localfile"));
+            SetContentEncoding(b.getValue("contentencoding"));
+            SetHttpInBufferSize(GoogleCalendarProvider.ConnectionStringUtil.WM(b.getValue("HttpInBufferSize"), httpInBufferSize));
         }
         void ApplyAuthSettings(HttpHeaderSet b)
         {
-            SetUser(b.bb("user"));
-            SetPassword(b.bb("password"));
-            SetUserDomain(b.bb(""));
-            SetAuthType(b.bb("authentication"));
-            SetKerberosSpn(b.bb("kerberosspn"));
-            SetKerberosRealm(b.bb("kerberosrealm"));
-            SetKerberosKdc(b.bb("kerberoskdc"));
-            SetKerberosToken(b.bb("kerberostoken"));
-            SetKerberosKeytabFile(b.bb("kerberosKeytabFile"));
+            SetUser(b.getValue("user"));
+            SetPassword(b.getValue("password"));
+            SetUserDomain(b.getValue(""));
+            SetAuthType(b.getValue("authentication"));
+            SetKerberosSpn(b.getValue("kerberosspn"));
+            SetKerberosRealm(b.getValue("kerberosrealm"));
+            SetKerberosKdc(b.getValue("kerberoskdc"));
+            SetKerberosToken(b.getValue("kerberostoken"));
+            SetKerberosKeytabFile(b.getValue("kerberosKeytabFile"));
         }
         void ApplyLoggingSettings(HttpHeaderSet b)
         {
             if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty("verbosity")))
             {
-                SetLogFile(b.bb("logfile"));
-                SetVerbosity(b.bb("verbosity"));
-                SetHideRequest(GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.bb("hidingrequest"), false));
-                SetHideResponse(GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.bb("hidingreponse"), false));
-                this.SetConnectionId(b.bb("connectionid"));
+                SetLogFile(b.getValue("logfile"));
+                SetVerbosity(b.getValue("verbosity"));
+                SetHideRequest(GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.getValue("hidingrequest"), false));
+                SetHideResponse(GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.getValue("hidingreponse"), false));
+                this.SetConnectionId(b.getValue("connectionid"));
                 String sensitiveParams;
-                if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(sensitiveParams = b.bb("sensitiveurlparams")))) {
+                if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(sensitiveParams = b.getValue("sensitiveurlparams")))) {
                     SetSensitiveParams(sensitiveParams);
                     if (this.userDomain != null && GoogleCalendarProvider.ConnectionStringUtil.EqualsIgnoreCase(this.userDomain, "basic")) {
                         sensitiveHeaders.Add("Authorization");
@@ -190,15 +190,15 @@ namespace GoogleCalendarProvider
         }
         void ApplyBodySettings(HttpHeaderSet b)
         {
-            if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.bb("attachfile"))))
-                SetBodyFile(b.bb("attachfile"));
-            if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.bb("charset"))))
-                this.SetCharset(b.bb("charset"));
-            if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.bb("retryoncommonerror"))))
-                SetRetryOnCommonError(GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.bb("retryoncommonerror"), true));
-            if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.bb("platformerrors"))))
+            if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.getValue("attachfile"))))
+                SetBodyFile(b.getValue("attachfile"));
+            if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.getValue("charset"))))
+                this.SetCharset(b.getValue("charset"));
+            if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.getValue("retryoncommonerror"))))
+                SetRetryOnCommonError(GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.getValue("retryoncommonerror"), true));
+            if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.getValue("platformerrors"))))
             {
-                String[] strs = GoogleCalendarProvider.ConnectionStringUtil.II(b.bb("platformerrors"), true);
+                String[] strs = GoogleCalendarProvider.ConnectionStringUtil.II(b.getValue("platformerrors"), true);
                 platformErrors = new String[strs.Length];
                 for (int i = 0; i < platformErrors.Length; i++)
                 {
@@ -206,15 +206,15 @@ namespace GoogleCalendarProvider
                 }
             }
             ApplyRetrySettings(b);
-            if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.bb("encodingsensitivepostdata"))))
-                SetEncodeSensitivePostData(GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.bb("encodingsensitivepostdata"), false));
-            this.postData = b.bb("");
-            isByteData = GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.bb("__httpTestFileIsByteData"), isByteData);
+            if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.getValue("encodingsensitivepostdata"))))
+                SetEncodeSensitivePostData(GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.getValue("encodingsensitivepostdata"), false));
+            this.postData = b.getValue("");
+            isByteData = GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.getValue("__httpTestFileIsByteData"), isByteData);
             {
                 String testFile;
                 String testRules;
-                if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(testFile = b.bb(""))))
-                    expectations = ParseExpectations(testFile, testRules = b.bb(""));
+                if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(testFile = b.getValue(""))))
+                    expectations = ParseExpectations(testFile, testRules = b.getValue(""));
             }
         }
         static ExpectedResponse ParseExpectations(String str, String str2)
@@ -273,27 +273,27 @@ namespace GoogleCalendarProvider
         }
         void ApplyProxySettings(HttpHeaderSet b)
         {
-            proxyServer = b.bb("proxy_server");
-            proxyAuto = b.bb("proxy_auto");
-            proxyPort = GoogleCalendarProvider.ConnectionStringUtil.WM(b.bb("proxy_port"), 0);
-            proxyUser = b.bb("proxy_user");
-            proxyPassword = b.bb("proxy_password");
-            String sslType = b.bb("proxy_ssltype");
+            proxyServer = b.getValue("proxy_server");
+            proxyAuto = b.getValue("proxy_auto");
+            proxyPort = GoogleCalendarProvider.ConnectionStringUtil.WM(b.getValue("proxy_port"), 0);
+            proxyUser = b.getValue("proxy_user");
+            proxyPassword = b.getValue("proxy_password");
+            String sslType = b.getValue("proxy_ssltype");
             if (sslType != null)
             {
-                proxySslType = b.bb("proxy_ssltype");
+                proxySslType = b.getValue("proxy_ssltype");
             }
-            proxyAuthToken = b.bb("proxy_authtoken");
-            proxyDomain = b.bb("");
-            proxyExceptions = b.bb("proxy_exceptions");
+            proxyAuthToken = b.getValue("proxy_authtoken");
+            proxyDomain = b.getValue("");
+            proxyExceptions = b.getValue("proxy_exceptions");
         }
         void ApplyFirewallSettings(HttpHeaderSet b)
         {
-            firewallServer = b.bb("firewall_server");
-            firewallPort = GoogleCalendarProvider.ConnectionStringUtil.WM(b.bb("firewall_port"), 0);
-            firewallUser = b.bb("firewall_user");
-            firewallPassword = b.bb("firewall_password");
-            firewallType = GoogleCalendarProvider.ConnectionStringUtil.Wu(b.bb("firewall_type"), "");
+            firewallServer = b.getValue("firewall_server");
+            firewallPort = GoogleCalendarProvider.ConnectionStringUtil.WM(b.getValue("firewall_port"), 0);
+            firewallUser = b.getValue("firewall_user");
+            firewallPassword = b.getValue("firewall_password");
+            firewallType = GoogleCalendarProvider.ConnectionStringUtil.Wu(b.getValue("firewall_type"), "");
         }
         void ApplyInternalConfig(HttpHeaderSet b)
         {
@@ -311,37 +311,37 @@ namespace GoogleCalendarProvider
                         }
                     }
                     {
-                        String recFile = b.bb("recordtofile");
+                        String recFile = b.getValue("recordtofile");
                         if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(recFile)))
                         {
                             this.AddConfigLine("RecordToFile=\"" + recFile + "\"");
                         }
                     }
-                    if (GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.bb("UseInternalSecurityAPI"), false))
+                    if (GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.getValue("UseInternalSecurityAPI"), false))
                     {
                         this.AddConfigLine("UseInternalSecurityAPI=true");
                     }
-                    else if (GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.bb("UseManagedSecurityAPI"), false))
+                    else if (GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.getValue("UseManagedSecurityAPI"), false))
                     {
                         this.AddConfigLine("UseManagedSecurityAPI=true");
                     }
-                    if (GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.bb("UsePlatformHTTP"), false))
+                    if (GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.getValue("UsePlatformHTTP"), false))
                     {
                         this.AddConfigLine("UsePlatformHTTPClient=true");
                     }
-                    if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.bb("SSLEnabledProtocols"))))
+                    if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.getValue("SSLEnabledProtocols"))))
                     {
-                        this.AddConfigLine("SSLEnabledProtocols=" + b.bb("SSLEnabledProtocols"));
+                        this.AddConfigLine("SSLEnabledProtocols=" + b.getValue("SSLEnabledProtocols"));
                     }
-                    if (GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.bb("PreAuthenticate"), false))
+                    if (GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.getValue("PreAuthenticate"), false))
                     {
                         this.AddConfigLine("PreAuthenticate=true");
                     }
-                    if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.bb("PostDataAfterNegotiate"))))
+                    if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.getValue("PostDataAfterNegotiate"))))
                     {
-                        this.AddConfigLine("PostDataAfterNegotiate=" + GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.bb("PostDataAfterNegotiate"), true));
+                        this.AddConfigLine("PostDataAfterNegotiate=" + GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.getValue("PostDataAfterNegotiate"), true));
                     }
-                    this.AddConfigLine("AlwaysFireStartTransfer=" + GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.bb("AlwaysFireStartTransfer"), true));
+                    this.AddConfigLine("AlwaysFireStartTransfer=" + GoogleCalendarProvider.ConnectionStringUtil.ParseBool(b.getValue("AlwaysFireStartTransfer"), true));
                 }
             }
         }
@@ -453,17 +453,17 @@ namespace GoogleCalendarProvider
         }
         public void ApplyRetrySettings(HttpHeaderSet b)
         {
-            if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.bb("retrystatuscodes"))))
+            if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.getValue("retrystatuscodes"))))
             {
-                String[] vals = GoogleCalendarProvider.ConnectionStringUtil.II(b.bb("retrystatuscodes"), true);
+                String[] vals = GoogleCalendarProvider.ConnectionStringUtil.II(b.getValue("retrystatuscodes"), true);
                 retryStatusCodes = new int[vals.Length];
                 for (int i = 0; i < vals.Length; i++)
                 {
                     retryStatusCodes[i] = GoogleCalendarProvider.ConnectionStringUtil.mf(vals[i]);
                 }
             }
-            if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.bb("errormessageencoding"))))
-                SetErrorMessageEncoding(b.bb("errormessageencoding"));
+            if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.getValue("errormessageencoding"))))
+                SetErrorMessageEncoding(b.getValue("errormessageencoding"));
             int vals2;
             if ((vals2 = b.bE("errorcodepath")) > 0)
             {
@@ -482,7 +482,7 @@ namespace GoogleCalendarProvider
             if ((vals2 = b.bE("errorretrypath")) > 0)
             {
                 String retryMatcht = "EQUALS";
-                if (!GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.bb("retrymatch")) && GoogleCalendarProvider.ConnectionStringUtil.EqualsIgnoreCase(b.bb("retrymatch"), "CONTAINS"))
+                if (!GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.getValue("retrymatch")) && GoogleCalendarProvider.ConnectionStringUtil.EqualsIgnoreCase(b.getValue("retrymatch"), "CONTAINS"))
                 {
                     retryMatcht = "CONTAINS";
                 }
@@ -879,7 +879,7 @@ namespace GoogleCalendarProvider
         {
             {
                 {
-                    String url = b.bb("url");
+                    String url = b.getValue("url");
                     if ((url != null) && !(url.ToLower().StartsWith("http://") || url.ToLower().StartsWith("https://")))
                     {
                         throw ErrorFactory.F("HttpException", "The url must begin with http:// or https://", new object[0]);

@@ -216,9 +216,9 @@ namespace GoogleCalendarProvider
                     if (results != null && results.Length > 0)
                     {
                         result = results[0];
-                        success = result.bb(AuthFields.i);
-                        message = result.bb(AuthFields.W);
-                        detail = result.bb(AuthFields.A);
+                        success = result.getValue(AuthFields.i);
+                        message = result.getValue(AuthFields.W);
+                        detail = result.getValue(AuthFields.A);
                         if (success != null && StringHelper2.EqualsIgnoreCase(success, "true"))
                         {
                             authorized = true;
@@ -268,9 +268,9 @@ namespace GoogleCalendarProvider
                         if (results != null && results.Length > 0)
                         {
                             result = results[0];
-                            success = result.bb(AuthFields.i);
-                            message = result.bb(AuthFields.W);
-                            detail = result.bb(AuthFields.A);
+                            success = result.getValue(AuthFields.i);
+                            message = result.getValue(AuthFields.W);
+                            detail = result.getValue(AuthFields.A);
                             if (success != null && StringHelper2.EqualsIgnoreCase(success, "true"))
                             {
                                 if (request != null)
@@ -279,7 +279,7 @@ namespace GoogleCalendarProvider
                                 }
                                 if (StringHelper.e(user))
                                 {
-                                    user = result.bb(AuthFields.x);
+                                    user = result.getValue(AuthFields.x);
                                 }
                             }
                         }
@@ -306,9 +306,9 @@ namespace GoogleCalendarProvider
                         if (results != null && results.Length > 0)
                         {
                             result = results[0];
-                            success = result.bb(AuthFields.i);
-                            message = result.bb(AuthFields.W);
-                            detail = result.bb(AuthFields.A);
+                            success = result.getValue(AuthFields.i);
+                            message = result.getValue(AuthFields.W);
+                            detail = result.getValue(AuthFields.A);
                             if (success != null && StringHelper2.EqualsIgnoreCase(success, "true"))
                             {
                                 authorized = true;

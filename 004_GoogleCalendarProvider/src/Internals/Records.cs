@@ -135,7 +135,6 @@ namespace GoogleCalendarProvider {
 		}
 
 		// The short names the operations use for the same members.
-		public string bb(string name) { return getValue(name); }
 		public void st(string name, string value) { setValue(name, value); }
 		public int bE(string name) { return getValueCount(name); }
 		public void lq(string name, string value, int i) { setValue(name, value, i); }
