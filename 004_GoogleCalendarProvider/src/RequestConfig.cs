@@ -119,23 +119,23 @@ namespace GoogleCalendarProvider
         void ApplyHeadersAndCookies(HttpHeaderSet b)
         {
             int i2;
-            if (b.bE("header:name") > 0)
+            if (b.getValueCount("header:name") > 0)
             {
-                int nameCt = b.bE("header:name");
-                int valueCt = b.bE("header:value");
+                int nameCt = b.getValueCount("header:name");
+                int valueCt = b.getValueCount("header:value");
                 int hdrCnt = (nameCt < valueCt ? nameCt : valueCt);
 				
                 for (int i = 0; i < hdrCnt; i++)
                 {
-                    SetExtraValue(b.sy("header:name", i), b.sy("header:value", i));
+                    SetExtraValue(b.getValue("header:name", i), b.getValue("header:value", i));
                 }
             }
 			
-            i2 = b.bE("cookiename");
-            i2 = (i2 < b.bE("cookievalue") ? b.bE("cookievalue") : i2);
+            i2 = b.getValueCount("cookiename");
+            i2 = (i2 < b.getValueCount("cookievalue") ? b.getValueCount("cookievalue") : i2);
             for (int i = 0; i < i2; i++)
             {
-                AddFormField(b.sy("cookiename", i), b.sy("cookievalue", i));
+                AddFormField(b.getValue("cookiename", i), b.getValue("cookievalue", i));
             }
         }
         void ApplyTransferSettings(HttpHeaderSet b)
@@ -299,14 +299,14 @@ namespace GoogleCalendarProvider
         {
             {
                 {
-                    if (b.bE("internalconfig") > 0)
+                    if (b.getValueCount("internalconfig") > 0)
                     {
                         int strCt;
-                        if ((strCt = b.bE("internalconfig")) > 0)
+                        if ((strCt = b.getValueCount("internalconfig")) > 0)
                         {
                             for (int i = 0; i < strCt; i++)
                             {
-                                this.AddConfigLine(b.sy("internalconfig", i));
+                                this.AddConfigLine(b.getValue("internalconfig", i));
                             }
                         }
                     }
@@ -465,21 +465,21 @@ namespace GoogleCalendarProvider
             if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.getValue("errormessageencoding"))))
                 SetErrorMessageEncoding(b.getValue("errormessageencoding"));
             int vals2;
-            if ((vals2 = b.bE("errorcodepath")) > 0)
+            if ((vals2 = b.getValueCount("errorcodepath")) > 0)
             {
                 for (int i = 0; i < vals2; i++)
                 {
-                    errorCodePaths.Add(b.sy("errorcodepath", i));
+                    errorCodePaths.Add(b.getValue("errorcodepath", i));
                 }
             }
-            if ((vals2 = b.bE("errormessagepath")) > 0)
+            if ((vals2 = b.getValueCount("errormessagepath")) > 0)
             {
                 for (int i = 0; i < vals2; i++)
                 {
-                    errorMessagePaths.Add(b.sy("errormessagepath", i));
+                    errorMessagePaths.Add(b.getValue("errormessagepath", i));
                 }
             }
-            if ((vals2 = b.bE("errorretrypath")) > 0)
+            if ((vals2 = b.getValueCount("errorretrypath")) > 0)
             {
                 String retryMatcht = "EQUALS";
                 if (!GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(b.getValue("retrymatch")) && GoogleCalendarProvider.ConnectionStringUtil.EqualsIgnoreCase(b.getValue("retrymatch"), "CONTAINS"))
@@ -489,15 +489,15 @@ namespace GoogleCalendarProvider
                 for (int i = 0; i < vals2; i++)
                 {
                     RetryRule retryort = new RetryRule("");
-                    retryort.M(b.sy("errorretrypath", i));
-                    retryort.I(b.sy("errorretryvalue", i));
-                    if (b.bE("errormaxreqretries") > i)
+                    retryort.M(b.getValue("errorretrypath", i));
+                    retryort.I(b.getValue("errorretryvalue", i));
+                    if (b.getValueCount("errormaxreqretries") > i)
                     {
-                        retryort.B(GoogleCalendarProvider.ConnectionStringUtil.WM(b.sy("errormaxreqretries", i), -1));
+                        retryort.B(GoogleCalendarProvider.ConnectionStringUtil.WM(b.getValue("errormaxreqretries", i), -1));
                     }
-                    if (b.bE("errorretrywaittime") > i)
+                    if (b.getValueCount("errorretrywaittime") > i)
                     {
-                        retryort.Q(GoogleCalendarProvider.ConnectionStringUtil.WM(b.sy("errorretrywaittime", i), -1));
+                        retryort.Q(GoogleCalendarProvider.ConnectionStringUtil.WM(b.getValue("errorretrywaittime", i), -1));
                     }
                     retryort.S(retryMatcht);
                     retryRules.Add(retryort);

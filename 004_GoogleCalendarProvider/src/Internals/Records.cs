@@ -136,9 +136,7 @@ namespace GoogleCalendarProvider {
 
 		// The short names the operations use for the same members.
 		public void st(string name, string value) { setValue(name, value); }
-		public int bE(string name) { return getValueCount(name); }
 		public void lq(string name, string value, int i) { setValue(name, value, i); }
-		public string sy(string name, int i) { return getValue(name, i); }
 		public void bO(string value) { setSelector(value); }
 		public CallbackList bl() { return getValues(); }
 		public ObjectDictionary bR() { return getColumnMap(); }
