@@ -808,12 +808,12 @@ namespace GoogleCalendarProvider
 
 			SimpleList<DataRecord> import = new SimpleList<DataRecord>();
 			DataRecord row = RowFactory.CreateRow();
-			row.st("LAST_RECORD_MAX_TIME", writeResult.w == null ? (String) null : writeResult.w.sd(""));
-			row.st("AFFECTED_ROWS", "" + writeResult.bpl);
+			row.setValue("LAST_RECORD_MAX_TIME", writeResult.w == null ? (String) null : writeResult.w.sd(""));
+			row.setValue("AFFECTED_ROWS", "" + writeResult.bpl);
 			if (writeResult.n != null)
 			{
-				row.st("LAST_ERROR_CODE", "");
-				row.st("LAST_ERROR_MESSAGE", StringUtil.On(writeResult.n));
+				row.setValue("LAST_ERROR_CODE", "");
+				row.setValue("LAST_ERROR_MESSAGE", StringUtil.On(writeResult.n));
 			}
 			import.Add(row);
 

@@ -41,10 +41,10 @@ namespace GoogleCalendarProvider {
 		public void Execute(HttpClientHelper context)
         {
 			this.g(context);
-			this.dqz.st("requestType", "GET");
-			this.dqz.st("repeatElementXPath", "/json/items");
-			this.dqz.st("elementMapNames#", "_nextPageToken_");
-			this.dqz.st("elementMapValues#", "/json/nextPageToken");
+			this.dqz.setValue("requestType", "GET");
+			this.dqz.setValue("repeatElementXPath", "/json/items");
+			this.dqz.setValue("elementMapNames#", "_nextPageToken_");
+			this.dqz.setValue("elementMapValues#", "/json/nextPageToken");
 			bool flag2;
 			bool flag;
 			do {
@@ -52,10 +52,10 @@ namespace GoogleCalendarProvider {
 				bool flag3 = !ConnectionStringUtil.IsNullOrEmpty(this.nextPageToken);
 				if (flag3) {
 					string[] array = ConnectionStringUtil.Ip(this.nextPageToken, "|");
-					this.dqz.st("resultsSoFar", array[0]);
+					this.dqz.setValue("resultsSoFar", array[0]);
 					url = url + "?pageToken=" + array[1];
 				}
-				this.dqz.st("url", url);
+				this.dqz.setValue("url", url);
 				this.b.lA(new PagedRequestExecutor(), this.dqz, this);
 				flag = !ConnectionStringUtil.IsNullOrEmpty(this.nextPageToken);
 				flag2 = flag;

@@ -411,7 +411,7 @@ namespace GoogleCalendarProvider
                         // their descriptor defaults.
                         if (propertyNames.Contains(name))
                         {
-                            properties.f(i).st("Value", connection.GetConnectionProperty(name));
+                            properties.f(i).setValue("Value", connection.GetConnectionProperty(name));
                         }
                     }
 
@@ -511,7 +511,7 @@ namespace GoogleCalendarProvider
                 foreach (EvdeFen.Sql.CatalogInfo catalog in catalogs)
                 {
                     HttpHeaderSet row = RowFactory.CreateRow();
-                    row.st("CatalogName", catalog.GetCatalogName());
+                    row.setValue("CatalogName", catalog.GetCatalogName());
                     if (mappings != null)
                     {
                         using (ItemEnumerator<ExtraColumnMapping> enumerator = mappings.L())
@@ -519,7 +519,7 @@ namespace GoogleCalendarProvider
                             while (enumerator.MoveNext())
                             {
                                 ExtraColumnMapping mapping = enumerator.Current;
-                                row.st(mapping.ColumnName, catalog.GetExtraInfo(mapping.ExtraInfoKey));
+                                row.setValue(mapping.ColumnName, catalog.GetExtraInfo(mapping.ExtraInfoKey));
                             }
                         }
                     }
@@ -549,8 +549,8 @@ namespace GoogleCalendarProvider
                 foreach (EvdeFen.Sql.SchemaInfo schema in schemas)
                 {
                     HttpHeaderSet row = RowFactory.CreateRow();
-                    row.st("CatalogName", schema.GetCatalogName());
-                    row.st("SchemaName", schema.GetSchemaName());
+                    row.setValue("CatalogName", schema.GetCatalogName());
+                    row.setValue("SchemaName", schema.GetSchemaName());
                     rows.Add(row);
                 }
             }
@@ -604,11 +604,11 @@ namespace GoogleCalendarProvider
             {
                 HttpHeaderSet row = RowFactory.CreateRow();
                 EvdeFen.Sql.TableInfo info = tables.S(i);
-                row.st("CatalogName", info.GetCatalogName());
-                row.st("SchemaName", info.GetSchemaName());
-                row.st("TableName", info.GetTableName());
-                row.st("TableType", info.GetTableType());
-                row.st("Description", info.GetRemark());
+                row.setValue("CatalogName", info.GetCatalogName());
+                row.setValue("SchemaName", info.GetSchemaName());
+                row.setValue("TableName", info.GetTableName());
+                row.setValue("TableType", info.GetTableType());
+                row.setValue("Description", info.GetRemark());
                 if (mappings != null)
                 {
                     using (ItemEnumerator<ExtraColumnMapping> enumerator = mappings.L())
@@ -616,7 +616,7 @@ namespace GoogleCalendarProvider
                         while (enumerator.MoveNext())
                         {
                             ExtraColumnMapping mapping = enumerator.Current;
-                            row.st(mapping.ColumnName, info.GetExtraInfo(mapping.ExtraInfoKey));
+                            row.setValue(mapping.ColumnName, info.GetExtraInfo(mapping.ExtraInfoKey));
                         }
                     }
                 }
@@ -674,9 +674,9 @@ namespace GoogleCalendarProvider
                             HttpHeaderSet result = enumerator.Current;
                             HttpHeaderSet row = RowFactory.CreateRow();
                             // When no key column is found, the row's Id field is used.
-                            row.st("Id", result.getValue(ConnectionStringUtil.IsNullOrEmpty(keyColumn) ? "Id" : keyColumn));
-                            row.st("Batch", batch);
-                            row.st("Operation", operation);
+                            row.setValue("Id", result.getValue(ConnectionStringUtil.IsNullOrEmpty(keyColumn) ? "Id" : keyColumn));
+                            row.setValue("Batch", batch);
+                            row.setValue("Operation", operation);
                             // A row counts as failed unless Success reads as true. A failure with
                             // no message gets no Message. A failure with a message but no status
                             // code shows just FAILED, and otherwise "code:message".
@@ -687,7 +687,7 @@ namespace GoogleCalendarProvider
                                 if (!ConnectionStringUtil.IsNullOrEmpty(message))
                                 {
                                     String text = ConnectionStringUtil.IsNullOrEmpty(statusCode) ? "FAILED" : statusCode + ":" + message;
-                                    row.st("Message", text);
+                                    row.setValue("Message", text);
                                 }
                             }
 
@@ -726,11 +726,11 @@ namespace GoogleCalendarProvider
                             HttpHeaderSet row = RowFactory.CreateRow();
                             if (keyIndex > -1)
                             {
-                                row.st("Id", (string) resultSet.GetValue(keyIndex, 16));
+                                row.setValue("Id", (string) resultSet.GetValue(keyIndex, 16));
                             }
 
-                            row.st("Batch", batch);
-                            row.st("Operation", operation);
+                            row.setValue("Batch", batch);
+                            row.setValue("Operation", operation);
                             // The numbers 3 and 16 are the type codes GetValue uses to read the
                             // value as bool and as string.
                             if (!(bool) resultSet.GetValue(successIndex, 3))
@@ -740,7 +740,7 @@ namespace GoogleCalendarProvider
                                 if (!ConnectionStringUtil.IsNullOrEmpty(message))
                                 {
                                     String text = ConnectionStringUtil.IsNullOrEmpty(statusCode) ? "FAILED" : statusCode + ":" + message;
-                                    row.st("Message", text);
+                                    row.setValue("Message", text);
                                 }
                             }
 
@@ -789,16 +789,16 @@ namespace GoogleCalendarProvider
             {
                 EvdeFen.Sql.IndexInfo index = indexes.c(i);
                 HttpHeaderSet row = RowFactory.CreateRow();
-                row.st("CatalogName", index.GetCatalogName());
-                row.st("SchemaName", index.GetSchemaName());
-                row.st("TableName", index.GetTableName());
-                row.st("IndexName", index.GetIndexName());
-                row.st("ColumnName", index.GetColumnName());
-                row.st("IsUnique", index.GetIsUnique() + "");
-                row.st("IsPrimary", index.GetIsprimary() + "");
-                row.st("Type", index.GetType() + "");
-                row.st("SortOrder", index.GetSortOrder());
-                row.st("Ordinal_Position", index.GetOrdinal() + "");
+                row.setValue("CatalogName", index.GetCatalogName());
+                row.setValue("SchemaName", index.GetSchemaName());
+                row.setValue("TableName", index.GetTableName());
+                row.setValue("IndexName", index.GetIndexName());
+                row.setValue("ColumnName", index.GetColumnName());
+                row.setValue("IsUnique", index.GetIsUnique() + "");
+                row.setValue("IsPrimary", index.GetIsprimary() + "");
+                row.setValue("Type", index.GetType() + "");
+                row.setValue("SortOrder", index.GetSortOrder());
+                row.setValue("Ordinal_Position", index.GetOrdinal() + "");
                 rows.Add(row);
             }
 
@@ -827,12 +827,12 @@ namespace GoogleCalendarProvider
             {
                 HttpHeaderSet row = RowFactory.CreateRow();
                 EvdeFen.Sql.TableInfo info = views.S(i);
-                row.st("CatalogName", info.GetCatalogName());
-                row.st("SchemaName", info.GetSchemaName());
-                row.st("TableName", info.GetTableName());
-                row.st("TableType", info.GetTableType());
-                row.st("Description", info.GetRemark());
-                row.st("IsUpdateable", GetIsUpdateable(info, "VIEW"));
+                row.setValue("CatalogName", info.GetCatalogName());
+                row.setValue("SchemaName", info.GetSchemaName());
+                row.setValue("TableName", info.GetTableName());
+                row.setValue("TableType", info.GetTableType());
+                row.setValue("Description", info.GetRemark());
+                row.setValue("IsUpdateable", GetIsUpdateable(info, "VIEW"));
                 if (mappings != null)
                 {
                     using (ItemEnumerator<ExtraColumnMapping> enumerator = mappings.L())
@@ -840,7 +840,7 @@ namespace GoogleCalendarProvider
                         while (enumerator.MoveNext())
                         {
                             ExtraColumnMapping mapping = enumerator.Current;
-                            row.st(mapping.ColumnName, info.GetExtraInfo(mapping.ExtraInfoKey));
+                            row.setValue(mapping.ColumnName, info.GetExtraInfo(mapping.ExtraInfoKey));
                         }
                     }
                 }
@@ -1033,12 +1033,12 @@ namespace GoogleCalendarProvider
                     continue;
                 }
 
-                row.st("CatalogName", column.GetCatalogName());
-                row.st("SchemaName", column.GetSchemaName());
-                row.st("TableName", column.GetTableName());
-                row.st("ColumnName", column.GetColumnName());
+                row.setValue("CatalogName", column.GetCatalogName());
+                row.setValue("SchemaName", column.GetSchemaName());
+                row.setValue("TableName", column.GetTableName());
+                row.setValue("ColumnName", column.GetColumnName());
                 int dataType = column.GetDataType();
-                row.st("DataType", dataType + "");
+                row.setValue("DataType", dataType + "");
                 string dataTypeName = null;
                 if (dataTypeExtension != null)
                 {
@@ -1052,38 +1052,38 @@ namespace GoogleCalendarProvider
                     dataTypeName = DataTypeNames.GetName(dataType);
                 }
 
-                row.st("DataTypeName", dataTypeName);
+                row.setValue("DataTypeName", dataTypeName);
                 // Length, NumericScale and NumericPrecision are left unset when the size is -1,
                 // which means unknown.
                 if (column.GetColumnSize() > -1)
                 {
-                    row.st("Length", column.GetColumnSize() + "");
+                    row.setValue("Length", column.GetColumnSize() + "");
                 }
 
                 if (column.GetScale() > -1)
                 {
-                    row.st("NumericScale", column.GetScale() + "");
+                    row.setValue("NumericScale", column.GetScale() + "");
                 }
 
-                row.st("IsNullable", column.GetIsNullable() + "");
-                row.st("Description", column.GetDescription());
-                row.st("Ordinal", column.GetOrdinal() + "");
-                row.st("IsAutoIncrement", column.GetIsAutoIncrement() + "");
-                row.st("IsGeneratedColumn", column.GetIsDbGenerated() + "");
-                row.st("IsOwnedByDb", column.GetIsOwnedByDB() + "");
-                row.st("IsReadOnly", column.GetIsReadonly() + "");
-                row.st("IsKey", column.GetIsKey() + "");
+                row.setValue("IsNullable", column.GetIsNullable() + "");
+                row.setValue("Description", column.GetDescription());
+                row.setValue("Ordinal", column.GetOrdinal() + "");
+                row.setValue("IsAutoIncrement", column.GetIsAutoIncrement() + "");
+                row.setValue("IsGeneratedColumn", column.GetIsDbGenerated() + "");
+                row.setValue("IsOwnedByDb", column.GetIsOwnedByDB() + "");
+                row.setValue("IsReadOnly", column.GetIsReadonly() + "");
+                row.setValue("IsKey", column.GetIsKey() + "");
                 if (column.GetIsKey())
                 {
-                    row.st("PrimaryKeyName", column.GetExtraInfo("PrimaryKeyName"));
+                    row.setValue("PrimaryKeyName", column.GetExtraInfo("PrimaryKeyName"));
                 }
 
                 bool isArray = ConnectionStringUtil.ParseBool(column.GetExtraInfo("IsArray"), false);
-                row.st("IsArray", isArray ? "true" : "false");
-                row.st("IsPseudoColumn", isPseudoColumn ? "true" : "false");
+                row.setValue("IsArray", isArray ? "true" : "false");
+                row.setValue("IsPseudoColumn", isPseudoColumn ? "true" : "false");
                 if (column.GetPrecision() > -1)
                 {
-                    row.st("NumericPrecision", column.GetPrecision() + "");
+                    row.setValue("NumericPrecision", column.GetPrecision() + "");
                 }
 
                 if (mappings != null)
@@ -1093,18 +1093,18 @@ namespace GoogleCalendarProvider
                         while (enumerator.MoveNext())
                         {
                             ExtraColumnMapping mapping = enumerator.Current;
-                            row.st(mapping.ColumnName, column.GetExtraInfo(mapping.ExtraInfoKey));
+                            row.setValue(mapping.ColumnName, column.GetExtraInfo(mapping.ExtraInfoKey));
                         }
                     }
                 }
 
-                row.st("IsHidden", column.GetIsHidden() + "");
+                row.setValue("IsHidden", column.GetIsHidden() + "");
                 // In key mode, IsKey and IsForeignKey are forced to true and false, overwriting
                 // any value set earlier.
                 if (keyMode == 3)
                 {
-                    row.st("IsKey", "true");
-                    row.st("IsForeignKey", "false");
+                    row.setValue("IsKey", "true");
+                    row.setValue("IsForeignKey", "false");
                 }
 
                 rows.Add(row);
@@ -1220,11 +1220,11 @@ namespace GoogleCalendarProvider
             {
                 HttpHeaderSet row = RowFactory.CreateRow();
                 EvdeFen.Sql.SpInfo info = procedures.B(i);
-                row.st("CatalogName", info.GetCatalogName());
-                row.st("SchemaName", info.GetSchemaName());
-                row.st("ProcedureName", info.GetProcedureName());
-                row.st("Description", info.GetDescription());
-                row.st("ProcedureType", info.GetProcedureType());
+                row.setValue("CatalogName", info.GetCatalogName());
+                row.setValue("SchemaName", info.GetSchemaName());
+                row.setValue("ProcedureName", info.GetProcedureName());
+                row.setValue("Description", info.GetDescription());
+                row.setValue("ProcedureType", info.GetProcedureType());
                 rows.Add(row);
             }
 
@@ -1261,24 +1261,24 @@ namespace GoogleCalendarProvider
             {
                 HttpHeaderSet row = RowFactory.CreateRow();
                 EvdeFen.Sql.SpParameterInfo info = procedureParameters.a(i);
-                row.st("CatalogName", info.GetCatalogName());
-                row.st("SchemaName", info.GetSchemaName());
-                row.st("ProcedureName", info.GetProcedureName());
-                row.st("ColumnName", info.GetParameterName());
-                row.st("Direction", info.GetParamType() + "");
-                row.st("DataType", info.GetDataType() + "");
-                row.st("DataTypeName", info.GetDataTypeName());
-                row.st("NumericPrecision", info.GetPrecision() + "");
-                row.st("Length", info.GetColumnSize() + "");
+                row.setValue("CatalogName", info.GetCatalogName());
+                row.setValue("SchemaName", info.GetSchemaName());
+                row.setValue("ProcedureName", info.GetProcedureName());
+                row.setValue("ColumnName", info.GetParameterName());
+                row.setValue("Direction", info.GetParamType() + "");
+                row.setValue("DataType", info.GetDataType() + "");
+                row.setValue("DataTypeName", info.GetDataTypeName());
+                row.setValue("NumericPrecision", info.GetPrecision() + "");
+                row.setValue("Length", info.GetColumnSize() + "");
                 // NumbericScale is spelled to match the column defined in
                 // GetProcedureParametersColumns. Both must change together.
-                row.st("NumbericScale", info.GetScale() + "");
-                row.st("IsNullable", info.GetIsNullable() + "");
-                row.st("IsRequired", info.GetIsRequired() + "");
+                row.setValue("NumbericScale", info.GetScale() + "");
+                row.setValue("IsNullable", info.GetIsNullable() + "");
+                row.setValue("IsRequired", info.GetIsRequired() + "");
                 bool isArray = ConnectionStringUtil.ParseBool(info.GetExtraInfo("IsArray"), false);
-                row.st("IsArray", isArray ? "true" : "false");
-                row.st("Description", info.GetDescription());
-                row.st("Ordinal", info.GetOrdinal() + "");
+                row.setValue("IsArray", isArray ? "true" : "false");
+                row.setValue("Description", info.GetDescription());
+                row.setValue("Ordinal", info.GetOrdinal() + "");
                 rows.Add(row);
             }
 
@@ -1315,30 +1315,30 @@ namespace GoogleCalendarProvider
             while (status.D())
             {
                 HttpHeaderSet row = RowFactory.CreateRow();
-                row.st("ReplicateId", status.T());
-                row.st("Query", status.g());
-                row.st("Source", status.U());
-                row.st("Destination", status.Q());
-                row.st("Other", status.L());
+                row.setValue("ReplicateId", status.T());
+                row.setValue("Query", status.g());
+                row.setValue("Source", status.U());
+                row.setValue("Destination", status.Q());
+                row.setValue("Other", status.L());
                 if (status.o() != null)
                 {
-                    row.st("LastModTime", status.o().sd("yyyy-MM-dd'T'HH:mm:ssZ"));
+                    row.setValue("LastModTime", status.o().sd("yyyy-MM-dd'T'HH:mm:ssZ"));
                 }
 
                 if (status.B() != null)
                 {
-                    row.st("LastRunTime", status.B().sd("yyyy-MM-dd'T'HH:mm:ssZ"));
+                    row.setValue("LastRunTime", status.B().sd("yyyy-MM-dd'T'HH:mm:ssZ"));
                 }
 
-                row.st("AffectedRows", status.e() + "");
+                row.setValue("AffectedRows", status.e() + "");
                 if (status.c() != null)
                 {
-                    row.st("Info", status.c());
+                    row.setValue("Info", status.c());
                 }
 
                 if (status.I() != null)
                 {
-                    row.st("Status", status.I());
+                    row.setValue("Status", status.I());
                 }
 
                 rows.Add(row);
@@ -1350,12 +1350,12 @@ namespace GoogleCalendarProvider
         private static HttpHeaderSet ToQueryStatRow(QueryStatEntry stat)
         {
             HttpHeaderSet row = RowFactory.CreateRow();
-            row.st("Id", stat.Id);
-            row.st("ConnectionId", stat.ConnectionId);
-            row.st("Sql", stat.Sql);
-            row.st("IsRunning", stat.IsRunning ? "true" : "false");
-            row.st("StartTime", stat.StartTime == null ? null : stat.StartTime.sd("yyyy-MM-dd HH:mm:ss"));
-            row.st("AffectedRows", stat.AffectedRows + "");
+            row.setValue("Id", stat.Id);
+            row.setValue("ConnectionId", stat.ConnectionId);
+            row.setValue("Sql", stat.Sql);
+            row.setValue("IsRunning", stat.IsRunning ? "true" : "false");
+            row.setValue("StartTime", stat.StartTime == null ? null : stat.StartTime.sd("yyyy-MM-dd HH:mm:ss"));
+            row.setValue("AffectedRows", stat.AffectedRows + "");
             return row;
         }
 
@@ -2024,23 +2024,23 @@ namespace GoogleCalendarProvider
             foreach (EvdeFen.Sql.ForeignKeyInfo foreignKey in foreignKeys)
             {
                 HttpHeaderSet row = RowFactory.CreateRow();
-                row.st("CatalogName", foreignKey.GetFkCatalogName());
-                row.st("SchemaName", foreignKey.GetFkSchemaName());
-                row.st("TableName", foreignKey.GetFkTableName());
-                row.st("ColumnName", foreignKey.GetFkColumnName());
-                row.st("IsKey", "false");
-                row.st("IsForeignKey", "true");
-                row.st("PrimaryKeyName", foreignKey.GetPkName());
-                row.st("ForeignKeyName", foreignKey.GetFkName());
+                row.setValue("CatalogName", foreignKey.GetFkCatalogName());
+                row.setValue("SchemaName", foreignKey.GetFkSchemaName());
+                row.setValue("TableName", foreignKey.GetFkTableName());
+                row.setValue("ColumnName", foreignKey.GetFkColumnName());
+                row.setValue("IsKey", "false");
+                row.setValue("IsForeignKey", "true");
+                row.setValue("PrimaryKeyName", foreignKey.GetPkName());
+                row.setValue("ForeignKeyName", foreignKey.GetFkName());
                 string referencedCatalog = foreignKey.GetPkCatalogName();
                 // When the key does not name a referenced catalog or schema, the connection's own
                 // catalog or schema is used.
-                row.st("ReferencedCatalogName", referencedCatalog != null ? referencedCatalog : connection.GetCatalogName());
+                row.setValue("ReferencedCatalogName", referencedCatalog != null ? referencedCatalog : connection.GetCatalogName());
                 string referencedSchema = foreignKey.GetPkSchemaName();
-                row.st("ReferencedSchemaName", referencedSchema != null ? referencedSchema : connection.GetSchemaName());
-                row.st("ReferencedTableName", foreignKey.GetPkTableName());
-                row.st("ReferencedColumnName", foreignKey.GetPkColumnName());
-                row.st("ForeignKeyType", foreignKeyType);
+                row.setValue("ReferencedSchemaName", referencedSchema != null ? referencedSchema : connection.GetSchemaName());
+                row.setValue("ReferencedTableName", foreignKey.GetPkTableName());
+                row.setValue("ReferencedColumnName", foreignKey.GetPkColumnName());
+                row.setValue("ForeignKeyType", foreignKeyType);
                 rows.Add(row);
             }
 
@@ -2053,16 +2053,16 @@ namespace GoogleCalendarProvider
             foreach (EvdeFen.Sql.ColumnInfo key in keys)
             {
                 HttpHeaderSet row = RowFactory.CreateRow();
-                row.st("CatalogName", key.GetCatalogName());
-                row.st("SchemaName", key.GetSchemaName());
-                row.st("TableName", key.GetTableName());
-                row.st("ColumnName", key.GetColumnName());
-                row.st("IsKey", "true");
-                row.st("IsForeignKey", "false");
+                row.setValue("CatalogName", key.GetCatalogName());
+                row.setValue("SchemaName", key.GetSchemaName());
+                row.setValue("TableName", key.GetTableName());
+                row.setValue("ColumnName", key.GetColumnName());
+                row.setValue("IsKey", "true");
+                row.setValue("IsForeignKey", "false");
                 string primaryKeyName = key.GetExtraInfo("PrimaryKeyName");
                 if (!ConnectionStringUtil.IsNullOrEmpty(primaryKeyName))
                 {
-                    row.st("PrimaryKeyName", primaryKeyName);
+                    row.setValue("PrimaryKeyName", primaryKeyName);
                 }
 
                 rows.Add(row);
@@ -2159,16 +2159,16 @@ namespace GoogleCalendarProvider
         {
             SimpleList<HttpHeaderSet> rows = new SimpleList<HttpHeaderSet>();
             HttpHeaderSet row = RowFactory.CreateRow();
-            row.st("Product", ProviderSettings.GetProviderValue("Product"));
-            row.st("Version", ProviderSettings.GetProviderValue("Version"));
-            row.st("Datasource", ProviderSettings.GetProviderValue("Datasource"));
-            row.st("NodeId", ProviderSettings.GetProviderValue("NodeId"));
-            row.st("HelpURL", ProviderSettings.GetProviderValue("HelpURL"));
-            row.st("License", ProviderSettings.GetProviderValue("License"));
-            row.st("Location", ProviderSettings.GetProviderValue("Location"));
-            row.st("Environment", ProviderSettings.GetProviderValue("Environment"));
-            row.st("DataSyncVersion", ProviderSettings.GetProviderValue("DataSyncVersion"));
-            row.st("DataSyncCategory", ProviderSettings.GetProviderValue("DataSyncCategory"));
+            row.setValue("Product", ProviderSettings.GetProviderValue("Product"));
+            row.setValue("Version", ProviderSettings.GetProviderValue("Version"));
+            row.setValue("Datasource", ProviderSettings.GetProviderValue("Datasource"));
+            row.setValue("NodeId", ProviderSettings.GetProviderValue("NodeId"));
+            row.setValue("HelpURL", ProviderSettings.GetProviderValue("HelpURL"));
+            row.setValue("License", ProviderSettings.GetProviderValue("License"));
+            row.setValue("Location", ProviderSettings.GetProviderValue("Location"));
+            row.setValue("Environment", ProviderSettings.GetProviderValue("Environment"));
+            row.setValue("DataSyncVersion", ProviderSettings.GetProviderValue("DataSyncVersion"));
+            row.setValue("DataSyncCategory", ProviderSettings.GetProviderValue("DataSyncCategory"));
             rows.Add(row);
             return rows;
         }
@@ -2417,16 +2417,16 @@ namespace GoogleCalendarProvider
         private static HttpHeaderSet CreateSqlInfoRow(string name, string value)
         {
             HttpHeaderSet row = RowFactory.CreateRow();
-            row.st("NAME", name);
-            row.st("VALUE", value);
+            row.setValue("NAME", name);
+            row.setValue("VALUE", value);
             return row;
         }
 
         private static HttpHeaderSet CreateOptionRow(string name, string value)
         {
             HttpHeaderSet row = RowFactory.CreateRow();
-            row.st("Name", name);
-            row.st("Value", value);
+            row.setValue("Name", name);
+            row.setValue("Value", value);
             return row;
         }
 

@@ -6,22 +6,22 @@ namespace GoogleCalendarProvider {
         {
 			bool flag = !ConnectionStringUtil.IsNullOrEmpty(record.getValue("authtoken"));
 			if (flag) {
-				record.st("OAuthAccessToken", record.getValue("authtoken"));
+				record.setValue("OAuthAccessToken", record.getValue("authtoken"));
 				record.bO("ggl:authtoken");
 			}
 			flag = !ConnectionStringUtil.IsNullOrEmpty(record.getValue("refresh_token"));
 			if (flag) {
-				record.st("OAuthRefreshToken", record.getValue("refresh_token"));
+				record.setValue("OAuthRefreshToken", record.getValue("refresh_token"));
 				record.bO("ggl:refresh_token");
 			}
 			flag = !ConnectionStringUtil.IsNullOrEmpty(record.getValue("expires_in"));
 			if (flag) {
-				record.st("ExpiresIn", record.getValue("expires_in"));
+				record.setValue("ExpiresIn", record.getValue("expires_in"));
 				record.bO("ggl:expires_in");
 			}
 			flag = !ConnectionStringUtil.IsNullOrEmpty(record.getValue("url"));
 			if (flag) {
-				record.st("URL", record.getValue("url"));
+				record.setValue("URL", record.getValue("url"));
 				record.bO("ggl:url");
 			}
 			this.b.du();
@@ -67,43 +67,43 @@ namespace GoogleCalendarProvider {
         {
 			bool flag = !ConnectionStringUtil.IsNullOrEmpty(settings.getValue("AuthMode"));
 			if (flag) {
-				settings.st("authmode", settings.getValue("AuthMode").ToUpper());
+				settings.setValue("authmode", settings.getValue("AuthMode").ToUpper());
 			}
 			flag = !ConnectionStringUtil.IsNullOrEmpty(settings.getValue("Scope"));
 			if (flag) {
-				settings.st("scope", settings.getValue("Scope"));
+				settings.setValue("scope", settings.getValue("Scope"));
 			}
 			flag = !ConnectionStringUtil.IsNullOrEmpty(settings.getValue("CallbackURL"));
 			if (flag) {
-				settings.st("redirect_uri", settings.getValue("CallbackURL"));
+				settings.setValue("redirect_uri", settings.getValue("CallbackURL"));
 			}
 			flag = !ConnectionStringUtil.IsNullOrEmpty(settings.getValue("ApprovalPrompt"));
 			if (flag) {
-				settings.st("approval_prompt", settings.getValue("ApprovalPrompt").ToUpper());
+				settings.setValue("approval_prompt", settings.getValue("ApprovalPrompt").ToUpper());
 			}
 			flag = !ConnectionStringUtil.IsNullOrEmpty(settings.getValue("ResponseType"));
 			if (flag) {
-				settings.st("response_type", settings.getValue("ResponseType").ToUpper());
+				settings.setValue("response_type", settings.getValue("ResponseType").ToUpper());
 			}
 			flag = !ConnectionStringUtil.IsNullOrEmpty(settings.getValue("AccessType"));
 			if (flag) {
-				settings.st("access_type", settings.getValue("AccessType").ToUpper());
+				settings.setValue("access_type", settings.getValue("AccessType").ToUpper());
 			}
 			flag = !ConnectionStringUtil.IsNullOrEmpty(settings.getValue("authmode"));
 			if (flag) {
 				string text = settings.getValue("authmode");
 				bool flag2 = StringHelper2.EqualsIgnoreCase(text, "APP");
 				if (flag2) {
-					settings.st("access_type", "OFFLINE");
+					settings.setValue("access_type", "OFFLINE");
 				}
 			}
 			flag = !ConnectionStringUtil.IsNullOrEmpty(settings.getValue("OAuthRefreshToken"));
 			if (flag) {
-				settings.st("refreshToken", settings.getValue("OAuthRefreshToken"));
+				settings.setValue("refreshToken", settings.getValue("OAuthRefreshToken"));
 			}
 			flag = !ConnectionStringUtil.IsNullOrEmpty(settings.getValue("Verifier"));
 			if (flag) {
-				settings.st("code", settings.getValue("Verifier"));
+				settings.setValue("code", settings.getValue("Verifier"));
 			}
 		}
 	}

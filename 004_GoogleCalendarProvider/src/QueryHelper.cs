@@ -272,48 +272,48 @@ namespace GoogleCalendarProvider {
     public static void ApplyConnectionSettings(HttpHeaderSet b, IDataConnection h) {
       // Keep-alive defaults to "true" here and is overwritten later only if UseHTTPKeepAlive is
       // set, so this line must stay first.
-      b.st("usehttpkeepalive", "true");
-      b.st("connectionid", h.GetConnectionProperty("_userconnection"));
+      b.setValue("usehttpkeepalive", "true");
+      b.setValue("connectionid", h.GetConnectionProperty("_userconnection"));
       bool ag = !(h is NativeConnection2);
       if (!ag) {
-        b.st("connectionpoolkey", ((NativeConnection2)h).JY());
+        b.setValue("connectionpoolkey", ((NativeConnection2)h).JY());
       }
 
       ag = h.GetDbOption(DbOptions.HttpInBufferSize) == null;
       if (!ag) {
-        b.st("HttpInBufferSize", "" + (int)h.GetDbOption(DbOptions.HttpInBufferSize));
+        b.setValue("HttpInBufferSize", "" + (int)h.GetDbOption(DbOptions.HttpInBufferSize));
       }
 
       // PageSize from the connection is copied only when the header set does not already have one,
       // so an existing value wins.
       ag = !ConnectionStringUtil.IsNullOrEmpty(b.getValue("PageSize")) || ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("PageSize"));
       if (!ag) {
-        b.st("PageSize", h.GetConnectionProperty("PageSize"));
+        b.setValue("PageSize", h.GetConnectionProperty("PageSize"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("SSLCert"));
       if (!ag) {
-        b.st("SSLCert", h.GetConnectionProperty("SSLCert"));
+        b.setValue("SSLCert", h.GetConnectionProperty("SSLCert"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("SSLServerCert"));
       if (!ag) {
-        b.st("SSLCert", h.GetConnectionProperty("SSLServerCert"));
+        b.setValue("SSLCert", h.GetConnectionProperty("SSLServerCert"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("Logfile"));
       if (!ag) {
-        b.st("Logfile", h.GetConnectionProperty("Logfile"));
+        b.setValue("Logfile", h.GetConnectionProperty("Logfile"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("Verbosity"));
       if (!ag) {
-        b.st("Verbosity", h.GetConnectionProperty("Verbosity"));
+        b.setValue("Verbosity", h.GetConnectionProperty("Verbosity"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("FirewallServer"));
       if (!ag) {
-        b.st("firewall_server", h.GetConnectionProperty("FirewallServer"));
+        b.setValue("firewall_server", h.GetConnectionProperty("FirewallServer"));
       }
 
       string k = h.GetConnectionProperty("FirewallType");
@@ -321,177 +321,177 @@ namespace GoogleCalendarProvider {
       // case.
       ag = ConnectionStringUtil.IsNullOrEmpty(k) || k.ToUpper().Equals("NONE");
       if (!ag) {
-        b.st("firewall_type", k.ToUpper());
+        b.setValue("firewall_type", k.ToUpper());
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("FirewallUser"));
       if (!ag) {
-        b.st("firewall_user", h.GetConnectionProperty("FirewallUser"));
+        b.setValue("firewall_user", h.GetConnectionProperty("FirewallUser"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("FirewallPassword"));
       if (!ag) {
-        b.st("firewall_password", h.GetConnectionProperty("FirewallPassword"));
+        b.setValue("firewall_password", h.GetConnectionProperty("FirewallPassword"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("FirewallPort"));
       if (!ag) {
-        b.st("firewall_port", h.GetConnectionProperty("FirewallPort"));
+        b.setValue("firewall_port", h.GetConnectionProperty("FirewallPort"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("ProxyAutoDetect"));
       if (!ag) {
-        b.st("proxy_auto", h.GetConnectionProperty("ProxyAutoDetect").ToUpper());
+        b.setValue("proxy_auto", h.GetConnectionProperty("ProxyAutoDetect").ToUpper());
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("ProxyAuthScheme"));
       if (!ag) {
-        b.st("proxy_authscheme", h.GetConnectionProperty("ProxyAuthScheme").ToUpper());
+        b.setValue("proxy_authscheme", h.GetConnectionProperty("ProxyAuthScheme").ToUpper());
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("ProxySSLType"));
       if (!ag) {
-        b.st("proxy_ssltype", h.GetConnectionProperty("ProxySSLType"));
+        b.setValue("proxy_ssltype", h.GetConnectionProperty("ProxySSLType"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("ProxyServer"));
       if (!ag) {
-        b.st("proxy_server", h.GetConnectionProperty("ProxyServer"));
+        b.setValue("proxy_server", h.GetConnectionProperty("ProxyServer"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("ProxyUser"));
       if (!ag) {
-        b.st("proxy_user", h.GetConnectionProperty("ProxyUser"));
+        b.setValue("proxy_user", h.GetConnectionProperty("ProxyUser"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("ProxyPassword"));
       if (!ag) {
-        b.st("proxy_password", h.GetConnectionProperty("ProxyPassword"));
+        b.setValue("proxy_password", h.GetConnectionProperty("ProxyPassword"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("ProxyPort"));
       if (!ag) {
-        b.st("proxy_port", h.GetConnectionProperty("ProxyPort"));
+        b.setValue("proxy_port", h.GetConnectionProperty("ProxyPort"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("ProxyExceptions"));
       if (!ag) {
-        b.st("proxy_exceptions", h.GetConnectionProperty("ProxyExceptions"));
+        b.setValue("proxy_exceptions", h.GetConnectionProperty("ProxyExceptions"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("Timeout"));
       if (!ag) {
-        b.st("timeout", h.GetConnectionProperty("Timeout"));
+        b.setValue("timeout", h.GetConnectionProperty("Timeout"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("HTTPTestFile"));
       if (!ag) {
-        b.st("__httptestfile", h.GetConnectionProperty("HTTPTestFile"));
+        b.setValue("__httptestfile", h.GetConnectionProperty("HTTPTestFile"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("GenerateHTTPTestFile"));
       if (!ag) {
-        b.st("__genhttptestfile", h.GetConnectionProperty("GenerateHTTPTestFile"));
+        b.setValue("__genhttptestfile", h.GetConnectionProperty("GenerateHTTPTestFile"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("GenerateHTTPTestFileParams"));
       if (!ag) {
-        b.st("__genhttptestfileparams", h.GetConnectionProperty("GenerateHTTPTestFileParams"));
+        b.setValue("__genhttptestfileparams", h.GetConnectionProperty("GenerateHTTPTestFileParams"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("UseHTTPLight"));
       if (!ag) {
-        b.st("UsePlatformHTTP", h.GetConnectionProperty("UseHTTPLight"));
+        b.setValue("UsePlatformHTTP", h.GetConnectionProperty("UseHTTPLight"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("UseManagedSecurityAPI"));
       if (!ag) {
-        b.st("usemanagedsecurityapi", h.GetConnectionProperty("UseManagedSecurityAPI"));
+        b.setValue("usemanagedsecurityapi", h.GetConnectionProperty("UseManagedSecurityAPI"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("UseInternalSecurityAPI"));
       if (!ag) {
-        b.st("useinternalsecurityapi", h.GetConnectionProperty("UseInternalSecurityAPI"));
+        b.setValue("useinternalsecurityapi", h.GetConnectionProperty("UseInternalSecurityAPI"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("UseHTTPKeepAlive"));
       if (!ag) {
-        b.st("usehttpkeepalive", h.GetConnectionProperty("UseHTTPKeepAlive"));
+        b.setValue("usehttpkeepalive", h.GetConnectionProperty("UseHTTPKeepAlive"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("RecordToFile"));
       if (!ag) {
-        b.st("recordtofile", h.GetConnectionProperty("RecordToFile"));
+        b.setValue("recordtofile", h.GetConnectionProperty("RecordToFile"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("kerberosspn"));
       if (!ag) {
-        b.st("kerberosspn", h.GetConnectionProperty("kerberosspn"));
+        b.setValue("kerberosspn", h.GetConnectionProperty("kerberosspn"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("kerberostoken"));
       if (!ag) {
-        b.st("kerberostoken", h.GetConnectionProperty("kerberostoken"));
+        b.setValue("kerberostoken", h.GetConnectionProperty("kerberostoken"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("kerberoskeytabfile"));
       if (!ag) {
-        b.st("kerberoskeytabfile", h.GetConnectionProperty("kerberoskeytabfile"));
+        b.setValue("kerberoskeytabfile", h.GetConnectionProperty("kerberoskeytabfile"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("KerberosKDC"));
       if (!ag) {
-        b.st("KerberosKDC", h.GetConnectionProperty("KerberosKDC"));
+        b.setValue("KerberosKDC", h.GetConnectionProperty("KerberosKDC"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("KerberosRealm"));
       if (!ag) {
-        b.st("KerberosRealm", h.GetConnectionProperty("KerberosRealm"));
+        b.setValue("KerberosRealm", h.GetConnectionProperty("KerberosRealm"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("OAuthTokenLeaseTime"));
       if (!ag) {
-        b.st("OAuthTokenLeaseTime", h.GetConnectionProperty("OAuthTokenLeaseTime"));
+        b.setValue("OAuthTokenLeaseTime", h.GetConnectionProperty("OAuthTokenLeaseTime"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("webservertimeout"));
       if (!ag) {
-        b.st("webservertimeout", h.GetConnectionProperty("webservertimeout"));
+        b.setValue("webservertimeout", h.GetConnectionProperty("webservertimeout"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("SSLClientCertType"));
       if (!ag) {
-        b.st("SSLClientCertType", h.GetConnectionProperty("SSLClientCertType"));
+        b.setValue("SSLClientCertType", h.GetConnectionProperty("SSLClientCertType"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("SSLClientCert"));
       if (!ag) {
-        b.st("SSLClientCert", h.GetConnectionProperty("SSLClientCert"));
+        b.setValue("SSLClientCert", h.GetConnectionProperty("SSLClientCert"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("SSLClientCertPassword"));
       if (!ag) {
-        b.st("SSLClientCertPassword", h.GetConnectionProperty("SSLClientCertPassword"));
+        b.setValue("SSLClientCertPassword", h.GetConnectionProperty("SSLClientCertPassword"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("SSLClientCertSubject"));
       if (!ag) {
-        b.st("SSLClientCertSubject", h.GetConnectionProperty("SSLClientCertSubject"));
+        b.setValue("SSLClientCertSubject", h.GetConnectionProperty("SSLClientCertSubject"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("SupportEnhancedSQL"));
       if (!ag) {
-        b.st("SupportEnhancedSQL", h.GetConnectionProperty("SupportEnhancedSQL"));
+        b.setValue("SupportEnhancedSQL", h.GetConnectionProperty("SupportEnhancedSQL"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("ReturnCatalog"));
       if (!ag) {
-        b.st("ReturnCatalog", h.GetConnectionProperty("ReturnCatalog"));
+        b.setValue("ReturnCatalog", h.GetConnectionProperty("ReturnCatalog"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("ReturnSchema"));
       if (!ag) {
-        b.st("ReturnSchema", h.GetConnectionProperty("ReturnSchema"));
+        b.setValue("ReturnSchema", h.GetConnectionProperty("ReturnSchema"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("cookies"));
@@ -501,17 +501,17 @@ namespace GoogleCalendarProvider {
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("OEMOAuthSuccess"));
       if (!ag) {
-        b.st("OEMOAuthSuccess", h.GetConnectionProperty("OEMOAuthSuccess"));
+        b.setValue("OEMOAuthSuccess", h.GetConnectionProperty("OEMOAuthSuccess"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("OEMOAuthFailure"));
       if (!ag) {
-        b.st("OEMOAuthFailure", h.GetConnectionProperty("OEMOAuthFailure"));
+        b.setValue("OEMOAuthFailure", h.GetConnectionProperty("OEMOAuthFailure"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("UserAgent"));
       if (!ag) {
-        b.st("UserAgent", h.GetConnectionProperty("UserAgent"));
+        b.setValue("UserAgent", h.GetConnectionProperty("UserAgent"));
       }
 
       SimpleList<string> l = h.ListConnectionPropertyNames();
@@ -527,7 +527,7 @@ namespace GoogleCalendarProvider {
             string y = h.GetConnectionProperty(q);
             ag = ConnectionStringUtil.IsNullOrEmpty(s) || ConnectionStringUtil.IsNullOrEmpty(y);
             if (!ag) {
-              b.st("internalconfig#", s + "=" + y);
+              b.setValue("internalconfig#", s + "=" + y);
             } else {
               throw new KeywordException("Connection Exception", "Internal config name and value cannot be empty.");
             }
@@ -537,12 +537,12 @@ namespace GoogleCalendarProvider {
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("RetryStatusCodes"));
       if (!ag) {
-        b.st("RetryStatusCodes", h.GetConnectionProperty("RetryStatusCodes"));
+        b.setValue("RetryStatusCodes", h.GetConnectionProperty("RetryStatusCodes"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("PlatformErrors"));
       if (!ag) {
-        b.st("PlatformErrors", h.GetConnectionProperty("PlatformErrors"));
+        b.setValue("PlatformErrors", h.GetConnectionProperty("PlatformErrors"));
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("customheaders"));
@@ -558,20 +558,20 @@ namespace GoogleCalendarProvider {
           // value "1".
           ag = ac <= 0 || !(z[aa].Length > ac + 1);
           if (!ag) {
-            b.st("header:name#", z[aa].Substring(0, ac));
+            b.setValue("header:name#", z[aa].Substring(0, ac));
             ag = !(z[aa][ac + 1] == ' ');
             if (!ag) {
               ac++;
             }
 
-            b.st("header:value#", z[aa].Substring(ac + 1));
+            b.setValue("header:value#", z[aa].Substring(ac + 1));
           }
         }
       }
 
       ag = ConnectionStringUtil.IsNullOrEmpty(h.GetConnectionProperty("customurlparams"));
       if (!ag) {
-        b.st("customurlparams", h.GetConnectionProperty("customurlparams"));
+        b.setValue("customurlparams", h.GetConnectionProperty("customurlparams"));
       }
 
       // Names of password-type properties are sent as one comma-separated list.
@@ -585,7 +585,7 @@ namespace GoogleCalendarProvider {
         ak.Eh(af);
       }
 
-      b.st("sensitiveurlparams", ak.ToString());
+      b.setValue("sensitiveurlparams", ak.ToString());
     }
 
     public static void ApplyCookieHeader(string b, HttpHeaderSet h) {
@@ -615,8 +615,8 @@ namespace GoogleCalendarProvider {
         b.lq("cookiename", h, l);
         b.lq("cookievalue", k, l);
       } else {
-        b.st("cookiename#", h);
-        b.st("cookievalue#", k);
+        b.setValue("cookiename#", h);
+        b.setValue("cookievalue#", k);
       }
     }
 
@@ -1494,8 +1494,8 @@ namespace GoogleCalendarProvider {
       string s = b.GetExtraInfo(k);
       bool y = ConnectionStringUtil.IsNullOrEmpty(s);
       if (!y) {
-        h.st(l, q + s);
-        h.st(m, b.GetColumnName());
+        h.setValue(l, q + s);
+        h.setValue(m, b.GetColumnName());
       }
     }
 

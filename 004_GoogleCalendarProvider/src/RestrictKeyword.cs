@@ -197,21 +197,21 @@ namespace GoogleCalendarProvider
                 if (!ConnectionStringUtil.IsNullOrEmpty(ConfigFlags.cft))
                 {
                     HttpHeaderSet input = source.dF();
-                    input.st(AuthFields.x, user);
-                    input.st(AuthFields.k, "");
+                    input.setValue(AuthFields.x, user);
+                    input.setValue(AuthFields.k, "");
                     if (request != null)
                     {
-                        input.st(AuthFields.e, request.w().j());
-                        input.st(AuthFields.J, request.w().b());
+                        input.setValue(AuthFields.e, request.w().j());
+                        input.setValue(AuthFields.J, request.w().b());
                     }
                     else
                     {
-                        input.st(AuthFields.e, context.N().K(""));
+                        input.setValue(AuthFields.e, context.N().K(""));
                     }
-                    input.st(AuthFields.s, resourcePath);
-                    input.st(AuthFields.v, authToken);
-                    input.st(AuthFields.r, users);
-                    input.st(AuthFields.U, roles);
+                    input.setValue(AuthFields.s, resourcePath);
+                    input.setValue(AuthFields.v, authToken);
+                    input.setValue(AuthFields.r, users);
+                    input.setValue(AuthFields.U, roles);
                     results = source.ls(ConfigFlags.cft, input, source.dG());
                     if (results != null && results.Length > 0)
                     {
@@ -259,11 +259,11 @@ namespace GoogleCalendarProvider
                     if (!ConnectionStringUtil.IsNullOrEmpty(ConfigFlags.cfs) && !(StringHelper.e(userName) && StringHelper.e(authToken)))
                     {
                         HttpHeaderSet login = source.dF();
-                        login.st(AuthFields.x, userName);
-                        login.st(AuthFields.o, password);
-                        login.st(AuthFields.B, scheme);
-                        login.st(AuthFields.v, authToken);
-                        login.st(AuthFields.c, "" + tokenInUrl);
+                        login.setValue(AuthFields.x, userName);
+                        login.setValue(AuthFields.o, password);
+                        login.setValue(AuthFields.B, scheme);
+                        login.setValue(AuthFields.v, authToken);
+                        login.setValue(AuthFields.c, "" + tokenInUrl);
                         results = source.ls(ConfigFlags.cfs, login, source.dG());
                         if (results != null && results.Length > 0)
                         {
@@ -288,20 +288,20 @@ namespace GoogleCalendarProvider
                     if (!ConnectionStringUtil.IsNullOrEmpty(ConfigFlags.cft) && !(StringHelper.e(user) && StringHelper.e(authToken)))
                     {
                         HttpHeaderSet input = source.dF();
-                        input.st(AuthFields.x, user);
-                        input.st(AuthFields.k, "");
+                        input.setValue(AuthFields.x, user);
+                        input.setValue(AuthFields.k, "");
                         if (request != null)
                         {
-                            input.st(AuthFields.e, request.w().j());
-                            input.st(AuthFields.J, request.w().b());
+                            input.setValue(AuthFields.e, request.w().j());
+                            input.setValue(AuthFields.J, request.w().b());
                         }
                         else
                         {
-                            input.st(AuthFields.e, context.N().K(""));
+                            input.setValue(AuthFields.e, context.N().K(""));
                         }
-                        input.st(AuthFields.s, resourcePath);
-                        input.st(AuthFields.r, users);
-                        input.st(AuthFields.U, roles);
+                        input.setValue(AuthFields.s, resourcePath);
+                        input.setValue(AuthFields.r, users);
+                        input.setValue(AuthFields.U, roles);
                         results = source.ls(ConfigFlags.cft, input, source.dG());
                         if (results != null && results.Length > 0)
                         {

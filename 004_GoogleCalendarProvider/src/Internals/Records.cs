@@ -135,7 +135,6 @@ namespace GoogleCalendarProvider {
 		}
 
 		// The short names the operations use for the same members.
-		public void st(string name, string value) { setValue(name, value); }
 		public void lq(string name, string value, int i) { setValue(name, value, i); }
 		public void bO(string value) { setSelector(value); }
 		public CallbackList bl() { return getValues(); }
