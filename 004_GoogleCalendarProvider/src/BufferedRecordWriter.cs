@@ -82,8 +82,8 @@ namespace GoogleCalendarProvider
                         this.columns.H(this.row.S(index), index);
                         index++;
                     }
-                    this.client.dW().bn(true);
-                    this.client.dW().bW(this.columns);
+                    this.client.dW().setIgnoreCase(true);
+                    this.client.dW().setColumnMap(this.columns);
                     this.headerDone = true;
                 }
                 else

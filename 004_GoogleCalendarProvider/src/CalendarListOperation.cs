@@ -28,7 +28,7 @@ namespace GoogleCalendarProvider {
 					this.calendarNames.Add(text.ToLower());
 				}
 				string text2 = record.getValue("id");
-				this.b.dW().bO("*");
+				this.b.dW().setSelector("*");
 				this.b.Xb("TableName", text);
 				this.b.Xb("calendarid", text2);
 				this.b.du();

@@ -21,12 +21,12 @@ namespace GoogleCalendarProvider {
 			this.b.lA(new PagedRequestExecutor(), this.dqz, this);
 			bool flag2 = this.results.c() > 0;
 			if (flag2) {
-				this.b.dW().bO(null);
+				this.b.dW().setSelector(null);
 				this.b.dW().setValue("@affectedrows", "" + this.results.c());
 				this.b.du();
 				foreach (HttpHeaderSet current in this.results) {
-					this.b.dW().bW(current.bR());
-					this.b.dW().bG(current.bl());
+					this.b.dW().setColumnMap(current.getColumnMap());
+					this.b.dW().bG(current.getValues());
 					this.b.du();
 				}
 			}

@@ -7,22 +7,22 @@ namespace GoogleCalendarProvider {
 			bool flag = !ConnectionStringUtil.IsNullOrEmpty(record.getValue("authtoken"));
 			if (flag) {
 				record.setValue("OAuthAccessToken", record.getValue("authtoken"));
-				record.bO("ggl:authtoken");
+				record.setSelector("ggl:authtoken");
 			}
 			flag = !ConnectionStringUtil.IsNullOrEmpty(record.getValue("refresh_token"));
 			if (flag) {
 				record.setValue("OAuthRefreshToken", record.getValue("refresh_token"));
-				record.bO("ggl:refresh_token");
+				record.setSelector("ggl:refresh_token");
 			}
 			flag = !ConnectionStringUtil.IsNullOrEmpty(record.getValue("expires_in"));
 			if (flag) {
 				record.setValue("ExpiresIn", record.getValue("expires_in"));
-				record.bO("ggl:expires_in");
+				record.setSelector("ggl:expires_in");
 			}
 			flag = !ConnectionStringUtil.IsNullOrEmpty(record.getValue("url"));
 			if (flag) {
 				record.setValue("URL", record.getValue("url"));
-				record.bO("ggl:url");
+				record.setSelector("ggl:url");
 			}
 			this.b.du();
 		}

@@ -612,8 +612,8 @@ namespace GoogleCalendarProvider {
     private static void SetCookie(HttpHeaderSet b, string h, string k, int l) {
       bool m = l <= -1;
       if (!m) {
-        b.lq("cookiename", h, l);
-        b.lq("cookievalue", k, l);
+        b.setValue("cookiename", h, l);
+        b.setValue("cookievalue", k, l);
       } else {
         b.setValue("cookiename#", h);
         b.setValue("cookievalue#", k);
@@ -1576,7 +1576,7 @@ namespace GoogleCalendarProvider {
       af.Eh("  </api:info>\r\n\r\n");
       bool bd = k == null;
       if (!bd) {
-        string[] bh = k.dz();
+        string[] bh = k.getNames();
         for (int ao = 0; ao < bh.Length; ao++) {
           string ap = bh[ao];
           string @as = "NULL";

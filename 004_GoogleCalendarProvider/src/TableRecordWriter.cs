@@ -38,8 +38,8 @@ namespace GoogleCalendarProvider
                 try
                 {
                     var request = this.client.dW();
-                    request.bn(true);
-                    request.bW(this.columns);
+                    request.setIgnoreCase(true);
+                    request.setColumnMap(this.columns);
                     request.bG(this.values);
                     this.client.du();
                 }

@@ -135,16 +135,9 @@ namespace GoogleCalendarProvider {
 		}
 
 		// The short names the operations use for the same members.
-		public void lq(string name, string value, int i) { setValue(name, value, i); }
-		public void bO(string value) { setSelector(value); }
-		public CallbackList bl() { return getValues(); }
-		public ObjectDictionary bR() { return getColumnMap(); }
 		public void bG(CallbackList list) { setValues(list); }
 		public void bG(RecordList<object> list) { CallbackList values = new CallbackList(); values.AddRange(list); setValues(values); }
-		public void bn(bool value) { setIgnoreCase(value); }
-		public void bW(ObjectDictionary map) { setColumnMap(map); }
 		public string Get(string name) { return getValue(name); }
-		public string[] dz() { return getNames(); }
 		public void Set(string name, string value) { setValue(name, value); }
 	}
 }
