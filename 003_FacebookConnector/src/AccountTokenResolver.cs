@@ -20,12 +20,12 @@ namespace FacebookConnector
 
             string target = folderInfo.wf("target");
 
-            if(Strings.vN(target))
+            if(Strings.IsNullOrEmpty(target))
             {
                 target = folderInfo.wf("id");
             }
 
-            if(!Strings.vN(target))
+            if(!Strings.IsNullOrEmpty(target))
             {
                 if (tokensByUserName.ContainsKey(target.ToLower()))
                 {
@@ -78,7 +78,7 @@ namespace FacebookConnector
                     string accessToken = account.wf("access_token");
                     string id = account.wf("id");
 
-                    if(!Strings.vN(userName))
+                    if(!Strings.IsNullOrEmpty(userName))
                     {
                         userName = userName.ToLower();
                         tokensByUserName.k(userName, accessToken);
@@ -86,7 +86,7 @@ namespace FacebookConnector
 
                     tokensById.k(id, accessToken);
 
-                    if(!Strings.vN(account.wf("Nextpage")))
+                    if(!Strings.IsNullOrEmpty(account.wf("Nextpage")))
                     {
                         nextPage = account.wf("Nextpage");
                     }

@@ -32,7 +32,7 @@ namespace FacebookConnector
 		public void CollectResult(IParameterBag response)
 		{
 			String body = response.wf("body");
-			if (!Strings.vN(body) && (body.IndexOf("<iframe src=") > -1))
+			if (!Strings.IsNullOrEmpty(body) && (body.IndexOf("<iframe src=") > -1))
 			{
 				String url;
 				url = StringHelper.V(body, body.IndexOf("<iframe src=\"") + 13);

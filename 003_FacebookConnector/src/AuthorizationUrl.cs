@@ -33,19 +33,19 @@ namespace FacebookConnector
 
         public static string BuildAuthorizationUrl(OAuthRequest request, IRequestContext context) {
             request.V("2.0");
-            string version = !Strings.vN(context.wn("version")) ? context.wn("version") : "2.2";
+            string version = !Strings.IsNullOrEmpty(context.wn("version")) ? context.wn("version") : "2.2";
             request.l("https://www.facebook.com/v" + version + "/dialog/oauth");
-            bool skip = Strings.vN(context.wn("Scope"));
+            bool skip = Strings.IsNullOrEmpty(context.wn("Scope"));
             if (!skip) {
                 request.rc().O("scope", context.wn("Scope"));
             }
-            skip = Strings.vN(context.wn("Auth_Type"));
+            skip = Strings.IsNullOrEmpty(context.wn("Auth_Type"));
             if (!skip) {
                 request.rc().O("auth_type", context.wn("Auth_Type"));
             }
             // state is passed through only when it is supplied. It is not listed in the
             // description's inputs.
-            skip = Strings.vN(context.wn("state"));
+            skip = Strings.IsNullOrEmpty(context.wn("state"));
             if (!skip) {
                 request.rc().O("state", context.wn("state"));
             }

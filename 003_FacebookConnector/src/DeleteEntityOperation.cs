@@ -53,15 +53,15 @@ namespace FacebookConnector
         // Stays empty unless the context supplies "targetrequired", so the Target check below
         // applies only when that value is exactly "true".
         string V = "";
-        bool flag = Strings.vN(Context.wn("targetrequired"));
+        bool flag = Strings.IsNullOrEmpty(Context.wn("targetrequired"));
         if (!flag) {
             V = Context.wn("targetrequired");
         }
-        flag = !Strings.vN(AccessTokenHelper.b(Connection));
+        flag = !Strings.IsNullOrEmpty(AccessTokenHelper.b(Connection));
         if (!flag) {
             throw MessageLocalizer.CreateException("OperationException", "The OAuth Access Token must be specified to perform this operation.", new object[0]);
         }
-        flag = !V.Equals("true") || !Strings.vN(Target);
+        flag = !V.Equals("true") || !Strings.IsNullOrEmpty(Target);
         if (!flag) {
             throw MessageLocalizer.CreateException("OperationException", "A target must be specified to perform this operation.", new object[0]);
         }

@@ -20,20 +20,20 @@ namespace FacebookConnector
         {
             Configure(mirorelModel, false);
             string callbackUrl;
-            if (!Strings.vN(mirorelModel.wn("CallbackUrl")))
+            if (!Strings.IsNullOrEmpty(mirorelModel.wn("CallbackUrl")))
             {
                 callbackUrl = ReportRequestBase.EnsureTrailingSlash(mirorelModel.wn("CallbackUrl"));
                 RequestParams.hQ("callback_url", callbackUrl);
             }
-            if (!Strings.vN(mirorelModel.wn("Permissions")))
+            if (!Strings.IsNullOrEmpty(mirorelModel.wn("Permissions")))
             {
                 RequestParams.hQ("Scope", mirorelModel.wn("Permissions"));
             }
-            else if (!Strings.vN(Connection.GetConnectionProperty("Permissions")))
+            else if (!Strings.IsNullOrEmpty(Connection.GetConnectionProperty("Permissions")))
             {
                 RequestParams.hQ("Scope", Connection.GetConnectionProperty("Permissions"));
             }
-            else if (Strings.vN(Connection.GetConnectionProperty("oauthclientid")) && Strings.vN(Connection.GetConnectionProperty("oauthclientsecret")))
+            else if (Strings.IsNullOrEmpty(Connection.GetConnectionProperty("oauthclientid")) && Strings.IsNullOrEmpty(Connection.GetConnectionProperty("oauthclientsecret")))
             {
                 RequestParams.hQ("Scope", "public_profile,email,manage_pages,read_insights,ads_read,business_management");
             }

@@ -54,7 +54,7 @@ namespace FacebookConnector
                 flag = flag2 || !mapper.M(sqlCollection.Get(num).GetColumnName());
                 if (!flag) {
                     int num2 = mapper.C(sqlCollection.Get(num).GetColumnName());
-                    flag = Strings.vN(mapper.mR(num2, "other:breakdown"));
+                    flag = Strings.IsNullOrEmpty(mapper.mR(num2, "other:breakdown"));
                     if (!flag) {
                         ItemList<string> dictionary2 = null;
                         string text = mapper.mR(num2, "other:breakdown");
@@ -66,7 +66,7 @@ namespace FacebookConnector
                             dictionary.k(text, dictionary2);
                         }
                         string text2 = mapper.mR(num2, "other:breakdownname");
-                        flag = !Strings.vN(text2);
+                        flag = !Strings.IsNullOrEmpty(text2);
                         if (!flag) {
                             // Uses the internal column name when no breakdown name is set.
                             text2 = mapper.mR(num2, "other:internalcolumnname");
@@ -168,7 +168,7 @@ namespace FacebookConnector
                 EvdeFen.Sql.SqlCollection<EvdeFen.Sql.SqlOrderSpec> orderBy = sqlQueryStatement.GetOrderBy();
                 EvdeFen.Sql.SqlOrderSpec sqlOrderSpec = orderBy.Get(0);
                 string resolvedColumnName = sqlOrderSpec.GetResolvedColumnName();
-                flag = (!mapper.M(resolvedColumnName) || Strings.vN(mapper.mR(resolvedColumnName, "other:internalcolumnname")));
+                flag = (!mapper.M(resolvedColumnName) || Strings.IsNullOrEmpty(mapper.mR(resolvedColumnName, "other:internalcolumnname")));
                 if (!flag) {
                     text = "&sort_by=" + Strings.vR(mapper.mR(resolvedColumnName, "other:internalcolumnname")) + "&sort_dir=" + ((sqlOrderSpec.GetOrder() == EvdeFen.Sql.SortOrder.Desc) ? "desc" : "asc");
                 }
@@ -290,7 +290,7 @@ namespace FacebookConnector
                                 if (!flag) {
                                     flag2 = FacebookFilterBuilder.IsFilterSupported(text3, mapper.mR(text4, "other:supportedfilters"));
                                 } else {
-                                    flag2 = !Strings.vN(mapper.mR(text4, "other:selectname"));
+                                    flag2 = !Strings.IsNullOrEmpty(mapper.mR(text4, "other:selectname"));
                                 }
                             }
                             // IN on a filterable column records each distinct non-empty value in
@@ -313,7 +313,7 @@ namespace FacebookConnector
                                             this.filterValues.k(key, hashSet);
                                         }
                                         string valueAsString = ((EvdeFen.Sql.SqlValueExpression)sqlExpression).Evaluate().GetValueAsString(null);
-                                        flag = (Strings.vN(valueAsString) || hashSet.Contains(valueAsString));
+                                        flag = (Strings.IsNullOrEmpty(valueAsString) || hashSet.Contains(valueAsString));
                                         if (!flag) {
                                             hashSet.Add(valueAsString);
                                         }
@@ -482,7 +482,7 @@ namespace FacebookConnector
         /// </summary>
         private static bool IsFilterSupported(string str, string str2) {
             bool result = false;
-            bool flag = Strings.vN(str2);
+            bool flag = Strings.IsNullOrEmpty(str2);
             if (!flag) {
                 string[] array = Strings.Lp(str2, ",");
                 string[] array2 = array;
@@ -553,7 +553,7 @@ namespace FacebookConnector
         for (int j = 0; j < list2.Count; j++) {
             int num = Mapper.C(list2[j]);
             string text = Mapper.mR(num, "other:selectname");
-            flag = Strings.vN(text);
+            flag = Strings.IsNullOrEmpty(text);
             if (!flag) {
                 flag = (text.IndexOf("col.") > -1);
                 if (!flag) {
@@ -604,7 +604,7 @@ namespace FacebookConnector
             if (flag) {
                 str += "}";
             }
-            flag = (fieldRequestValue.Length > 0 && !Strings.vN(str));
+            flag = (fieldRequestValue.Length > 0 && !Strings.IsNullOrEmpty(str));
             if (flag) {
                 fieldRequestValue.Append(", ");
             }
@@ -633,7 +633,7 @@ namespace FacebookConnector
                 list.Add(str);
             }
         }
-        flag = !Strings.vN(str2);
+        flag = !Strings.IsNullOrEmpty(str2);
         if (flag) {
             list2.Add(str2);
         }

@@ -50,13 +50,13 @@ namespace FacebookConnector
             {
                 EvdeFen.Sql.ColumnInfo columnInfo = base.Columns.E(i);
                 string extraInfo = columnInfo.GetExtraInfo("other:internalname");
-                if (!Strings.vN(extraInfo))
+                if (!Strings.IsNullOrEmpty(extraInfo))
                 {
                     internalNames.k(extraInfo, columnInfo.GetColumnName());
                 }
             }
             ResumeParams = Context.iX();
-            if (!Strings.vN(Connection.GetConnectionProperty("PseudoColumns")) && Connection.GetConnectionProperty("PseudoColumns").Equals("*=*"))
+            if (!Strings.IsNullOrEmpty(Connection.GetConnectionProperty("PseudoColumns")) && Connection.GetConnectionProperty("PseudoColumns").Equals("*=*"))
             {
                 ReportRequestBase.CopyParameters(ResumeParams, Context, RequestParams);
             }
@@ -64,7 +64,7 @@ namespace FacebookConnector
             CountingMap<string, string> filters = Batch.BuildFilters(Query.GetStatement(), Parameters, base.Columns, false);
             ItemList<string> targets = Batch.GetSupportedFilterValues("target");
             string nextPage = mirorelModel.wn("rows@next");
-            if (!Strings.vN(nextPage) && nextPage.IndexOf("TargetList=") > -1)
+            if (!Strings.IsNullOrEmpty(nextPage) && nextPage.IndexOf("TargetList=") > -1)
             {
                 string paging = nextPage;
                 if (nextPage.StartsWith("NextPage="))
@@ -79,14 +79,14 @@ namespace FacebookConnector
                 targets = Strings.Lw(Strings.DN(StringHelper.V(paging, paging.IndexOf('=') + 1), true, ','));
             }
             ApplyInputs(Connection, RequestParams, filters, mirorelModel);
-            if (Strings.vN(RequestParams.wf("ToDateTime")) && Strings.vN(RequestParams.wf("Fromdatetime")))
+            if (Strings.IsNullOrEmpty(RequestParams.wf("ToDateTime")) && Strings.IsNullOrEmpty(RequestParams.wf("Fromdatetime")))
             {
                 ProviderDateTime now = ProviderDateTime.k();
                 RequestParams.hQ("ToDateTime", "" + now.os());
                 now.j(-30);
                 RequestParams.hQ("Fromdatetime", "" + now.os());
             }
-            if (!Strings.vN(RequestParams.wf("insightname")))
+            if (!Strings.IsNullOrEmpty(RequestParams.wf("insightname")))
             {
                 RequestParams.hQ("insightname", RequestParams.wf("insightname").ToLower());
             }
@@ -137,9 +137,9 @@ namespace FacebookConnector
         }
         private void CheckAppCredentials(IRequestContext model, ConnectionSession config)
         {
-            if(!Strings.vN(model.wn("IsApp")) && Strings.xj(model.wn("IsApp"), false))
+            if(!Strings.IsNullOrEmpty(model.wn("IsApp")) && Strings.xj(model.wn("IsApp"), false))
             {
-                if(Strings.vN(config.GetConnectionProperty("oauthclientid")) || Strings.vN(config.GetConnectionProperty("oauthclientsecret")))
+                if(Strings.IsNullOrEmpty(config.GetConnectionProperty("oauthclientid")) || Strings.IsNullOrEmpty(config.GetConnectionProperty("oauthclientsecret")))
                 {
                     throw MessageLocalizer.CreateException("RetrieveInsightsException", "You must be using your own Facebook App to create and retrieve App Insights. Specify the OAuthClientId and OAuthClientSecret connection properties.", new object[0]);
                 }
@@ -202,11 +202,11 @@ namespace FacebookConnector
                 {
                     Context.eB(resumeKeys[j], ResumeParams.wf(resumeKeys[j]));
                 }
-                if (!Strings.vN(Target))
+                if (!Strings.IsNullOrEmpty(Target))
                 {
                     Context.eB("Target", Target);
                 }
-                if (!Strings.vN(row.k("description")))
+                if (!Strings.IsNullOrEmpty(row.k("description")))
                 {
                     Context.eB("Description", row.k("description"));
                 }
@@ -222,7 +222,7 @@ namespace FacebookConnector
                             continue;
                         }
                         string name = key.Substring(13);
-                        if (!Strings.vN(name))
+                        if (!Strings.IsNullOrEmpty(name))
                         {
                             if (removeUnderscores)
                             {
@@ -232,7 +232,7 @@ namespace FacebookConnector
                         }
                     }
                 }
-                if (!Strings.vN(row.k("values_end_time")))
+                if (!Strings.IsNullOrEmpty(row.k("values_end_time")))
                 {
                     string endDate = row.k("values_end_time").Substring(0, 10);
                     ProviderDateTime endTime = ProviderDateTime.q(endDate, "yyyy-MM-dd");
@@ -260,7 +260,7 @@ namespace FacebookConnector
                 rowNumber++;
                 Context.eB("RowNumber", "" + rowNumber);
                 string nextPage = row.k("Nextpage");
-                if (!Strings.vN(nextPage) && nextPage.StartsWith("TargetList="))
+                if (!Strings.IsNullOrEmpty(nextPage) && nextPage.StartsWith("TargetList="))
                 {
                     Context.eB("rows@next", nextPage);
                 }

@@ -28,7 +28,7 @@ namespace FacebookConnector
 
 			string source = context.wn("Source");
 
-			if (Strings.vN(source))
+			if (Strings.IsNullOrEmpty(source))
 
 			{
 
@@ -38,13 +38,13 @@ namespace FacebookConnector
 
 			MediaType = context.wn("MediaType");
 
-			if (Strings.vN(MediaType))
+			if (Strings.IsNullOrEmpty(MediaType))
 
 			{
 
 				DetectMediaType(source);
 
-				if (Strings.vN(MediaType))
+				if (Strings.IsNullOrEmpty(MediaType))
 
 				{
 
@@ -57,7 +57,7 @@ namespace FacebookConnector
 
 			string target = context.wn("Target");
 
-			if (Strings.vN(target))
+			if (Strings.IsNullOrEmpty(target))
 
 			{
 
@@ -135,7 +135,7 @@ namespace FacebookConnector
 
 			string caption = context.wn("caption");
 
-			if (!Strings.vN(caption))
+			if (!Strings.IsNullOrEmpty(caption))
 
 			{
 
@@ -155,7 +155,7 @@ namespace FacebookConnector
 
 			string description = context.wn("description");
 
-			if (!Strings.vN(description))
+			if (!Strings.IsNullOrEmpty(description))
 
 			{
 
@@ -165,7 +165,7 @@ namespace FacebookConnector
 
 			string title = context.wn("title");
 
-			if (!Strings.vN(title))
+			if (!Strings.IsNullOrEmpty(title))
 
 			{
 
@@ -325,7 +325,7 @@ namespace FacebookConnector
 
 			string t = GetFileExtension(name);
 
-			if (Strings.vN(t))
+			if (Strings.IsNullOrEmpty(t))
 
 			{
 

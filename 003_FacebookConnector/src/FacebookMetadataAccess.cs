@@ -231,10 +231,10 @@ namespace FacebookConnector {
 			// GetColumns runs before the visitor, so an unknown table name throws here before
 			// anything is listed. It also ensures the static layouts, including
 			// tablesViewsColumnIndex, exist before the listing code below reads them.
-			skip = (table == null || Strings.vN(table.GetName()));
+			skip = (table == null || Strings.IsNullOrEmpty(table.GetName()));
 			if (!skip) {
 				EvdeFen.Sql.ColumnInfo[] colInfo = this.GetColumns(table.GetCatalog(), table.GetSchema(), table.GetName());
-				skip = Strings.vN(sqlQueryStatement.GetTableName());
+				skip = Strings.IsNullOrEmpty(sqlQueryStatement.GetTableName());
 				if (!skip) {
 					// Metadata is keyed by the lower-cased table name, as the statement gives it,
 					// so the formula builder and the visitor can look it up.
@@ -641,7 +641,7 @@ namespace FacebookConnector {
 				if (list != null) {
 					foreach (var record in list) {
 						var row = RowFactory.CreateRow();
-						row.hQ("Id", record.wf(Strings.vN(idColumn) ? "Id" : idColumn));
+						row.hQ("Id", record.wf(Strings.IsNullOrEmpty(idColumn) ? "Id" : idColumn));
 						row.hQ("Batch", batch);
 						row.hQ("Operation", operation);
 						// A message is added only to unsuccessful records that carry an error
@@ -650,8 +650,8 @@ namespace FacebookConnector {
 						if (!Strings.xj(record.wf("Success"), false)) {
 							var errorMessage = record.wf("ErrorMessage");
 							var errorStatusCode = record.wf("ErrorStatusCode");
-							if (!Strings.vN(errorMessage)) {
-								var message = Strings.vN(errorStatusCode) ? "FAILED" : (errorStatusCode + ":" + errorMessage);
+							if (!Strings.IsNullOrEmpty(errorMessage)) {
+								var message = Strings.IsNullOrEmpty(errorStatusCode) ? "FAILED" : (errorStatusCode + ":" + errorMessage);
 								row.hQ("Message", message);
 							}
 						}
@@ -678,7 +678,7 @@ namespace FacebookConnector {
 						int messageIndex = lastResultInfoRecord.x("ErrorMessage", null);
 						// When the batch table has no key column, idIndex stays -1 and Id is left
 						// unset on every row.
-						int idIndex = (!Strings.vN(idColumn)) ? lastResultInfoRecord.x(idColumn, null) : (-1);
+						int idIndex = (!Strings.IsNullOrEmpty(idColumn)) ? lastResultInfoRecord.x(idColumn, null) : (-1);
 						while (resultSet.Next()) {
 							var row = RowFactory.CreateRow();
 
@@ -693,8 +693,8 @@ namespace FacebookConnector {
 								var errorMessage = (String)resultSet.GetValue(messageIndex, 16);
 								var errorStatusCode = (String)resultSet.GetValue(statusCodeIndex, 16);
 
-								if (!Strings.vN(errorMessage)) {
-									var message = Strings.vN(errorStatusCode) ? "FAILED" : (errorStatusCode + ":" + errorMessage);
+								if (!Strings.IsNullOrEmpty(errorMessage)) {
+									var message = Strings.IsNullOrEmpty(errorStatusCode) ? "FAILED" : (errorStatusCode + ":" + errorMessage);
 									row.hQ("Message", message);
 								}
 							}
@@ -912,7 +912,7 @@ namespace FacebookConnector {
 				if (this.dataTypeExtension != null) {
 					dataTypeName = this.dataTypeExtension.GetDataTypeName(columnInfo);
 				}
-				if (Strings.vN(dataTypeName)) {
+				if (Strings.IsNullOrEmpty(dataTypeName)) {
 					dataTypeName = DataTypeNameMap.u(dataType);
 				}
 				row.hQ("DataTypeName", dataTypeName);
@@ -1025,7 +1025,7 @@ namespace FacebookConnector {
 			if (Strings.pD(this.procedurePattern, null) && this.procedurePattern != null) {
 				procedures.C(5, this.procedurePattern, "ProcedureName");
 			}
-			if (!Strings.vN(procedureType)) {
+			if (!Strings.IsNullOrEmpty(procedureType)) {
 				procedures.C(5, procedureType, "ProcedureType");
 			}
 			var result = new ItemList<ResultRow>();
@@ -1056,7 +1056,7 @@ namespace FacebookConnector {
 			if (Strings.pD(this.columnPattern, null) && this.columnPattern != null) {
 				procedureParameters.C(5, this.columnPattern, "ColumnName");
 			}
-			if (!Strings.vN(parameterName)) {
+			if (!Strings.IsNullOrEmpty(parameterName)) {
 				procedureParameters.C(5, parameterName, "ColumnName");
 			}
 			var result = new ItemList<ResultRow>();
@@ -1102,7 +1102,7 @@ namespace FacebookConnector {
 		private ItemList<ResultRow> ListSyncStatus(String replicateQuery) {
 			var result = new ItemList<ResultRow>();
 			SqlReplicateStatement statement = null;
-			if (!Strings.vN(replicateQuery)) {
+			if (!Strings.IsNullOrEmpty(replicateQuery)) {
 				SqlParser parser = SqlParser.Parse(replicateQuery);
 				statement = parser.GetReplicate();
 			}
@@ -1561,7 +1561,7 @@ namespace FacebookConnector {
 					if (!sqlTokenizer.EOF()) {
 						throw new FilterException("ParseReference", MessageFormatter.H("CustomizedSysTableOrViewColumns value is invalid.", new Object[0]));
 					}
-					if (!(Strings.vN(column) || Strings.vN(value))) {
+					if (!(Strings.IsNullOrEmpty(column) || Strings.IsNullOrEmpty(value))) {
 						specs.Add(new CustomColumnSpec(column, value));
 					}
 				}
@@ -1609,7 +1609,7 @@ namespace FacebookConnector {
 				row.hQ("IsKey", "true");
 				row.hQ("IsForeignKey", "false");
 				string primaryKeyName = columnInformation.GetExtraInfo("PrimaryKeyName");
-				if (!Strings.vN(primaryKeyName)) {
+				if (!Strings.IsNullOrEmpty(primaryKeyName)) {
 					row.hQ("PrimaryKeyName", primaryKeyName);
 				}
 				rows.Add(row);
@@ -1827,7 +1827,7 @@ namespace FacebookConnector {
 		/// below follow the same rule.
 		/// </summary>
 		private static string NormalizeStringFunctions(string functions) {
-			if (Strings.vN(functions)) {
+			if (Strings.IsNullOrEmpty(functions)) {
 				return "ASCII,CHAR,CONCAT,LEFT,LTRIM,REPLACE,RIGHT,RTRIM,SOUNDEX,SPACE,SUBSTRING";
 			}
 			TextBuilder builder = new TextBuilder();
@@ -1842,7 +1842,7 @@ namespace FacebookConnector {
 			return builder.ToString();
 		}
 		private static string NormalizeNumericFunctions(string functions) {
-			if (Strings.vN(functions)) {
+			if (Strings.IsNullOrEmpty(functions)) {
 				return "ABS,ACOS,ASIN,ATAN,CEILING,COS,COT,DEGREES,EXP,FLOOR,LOG,LOG10,PI,POWER,RADIANS,RAND,ROUND,SIGN,SIN,SQRT,TAN";
 			}
 			TextBuilder builder = new TextBuilder();
@@ -1857,7 +1857,7 @@ namespace FacebookConnector {
 			return builder.ToString();
 		}
 		private static string NormalizeTimeDateFunctions(string functions) {
-			if (Strings.vN(functions)) {
+			if (Strings.IsNullOrEmpty(functions)) {
 				return "CURRENT_DATE,CURRENT_TIMESTAMP,MONTH,YEAR";
 			}
 			TextBuilder builder = new TextBuilder();
@@ -1896,7 +1896,7 @@ namespace FacebookConnector {
 		/// IsUpdateable entry in extra info, views default to false and everything else to true.
 		/// </summary>
 		private static String GetIsUpdateable(TableInfo tableInfo, String tableType) {
-			if (Strings.vN(tableType)) {
+			if (Strings.IsNullOrEmpty(tableType)) {
 				tableType = tableInfo.GetTableType();
 			}
 			bool isView = Strings.xh("VIEW", tableType);

@@ -36,7 +36,7 @@ namespace FacebookConnector {
 			for (i = 0; i < Columns.x(); i++) {
 				RequestParams.wK(Columns.u(i));
 			}
-			if (!(Strings.vN(context.wn("defaultid"))))
+			if (!(Strings.IsNullOrEmpty(context.wn("defaultid"))))
 			{
 				this.RequestParams.hQ("ID", context.wn("defaultid"));
 			}
@@ -44,7 +44,7 @@ namespace FacebookConnector {
 			ResumeParams = Context.iX();
 			// Resume parameters are copied only when PseudoColumns is exactly "*=*"; an empty or
 			// any other value skips the copy.
-			if (!(Strings.vN(Connection.GetConnectionProperty("PseudoColumns")) || !Connection.GetConnectionProperty("PseudoColumns").Equals("*=*")))
+			if (!(Strings.IsNullOrEmpty(Connection.GetConnectionProperty("PseudoColumns")) || !Connection.GetConnectionProperty("PseudoColumns").Equals("*=*")))
 			{
 				ReportRequestBase.CopyParameters(ResumeParams, Context, this.RequestParams);
 			}
@@ -73,7 +73,7 @@ namespace FacebookConnector {
 				Target = "foo";
 			}
 
-			if (!(Strings.vN(context.wn("offset"))))
+			if (!(Strings.IsNullOrEmpty(context.wn("offset"))))
 			{
 				this.RequestParams.hQ("Offset", context.wn("offset"));
 			}
@@ -90,7 +90,7 @@ namespace FacebookConnector {
 
 			// Pagesize is tried after the row limit, but SetLimit keeps any limit already set, so
 			// it only fills an empty limit.
-			if (!(Strings.vN(Connection.GetConnectionProperty("Pagesize"))))
+			if (!(Strings.IsNullOrEmpty(Connection.GetConnectionProperty("Pagesize"))))
 			{
 				SetLimit(Context.wn("RelationType"), Connection.S("Pagesize", 0));
 			}
@@ -126,11 +126,11 @@ namespace FacebookConnector {
 		/// </summary>
 		protected internal bool TryReadNextPage(IParameterBag d) {
 			bool retVal = false;
-			if(!(Strings.vN(Context.wn("rows@next"))))
+			if(!(Strings.IsNullOrEmpty(Context.wn("rows@next"))))
 			{
 				string _nn;
 				_nn = Context.wn("rows@next");
-				if(!(Strings.vN(_nn) || !_nn.Contains("TargetList="))) {
+				if(!(Strings.IsNullOrEmpty(_nn) || !_nn.Contains("TargetList="))) {
 					// The cut happens only when '|' is past position 0; a leading '|' keeps the
 					// whole string.
 					if(!(_nn.IndexOf('|')<=0))
@@ -171,7 +171,7 @@ namespace FacebookConnector {
 
 			string subrepeatpath = h.wn("SubRepeatPath");
 
-			if (!(Strings.vN(subrepeatpath) || !(subrepeatpath.IndexOf("col.")>-1)))
+			if (!(Strings.IsNullOrEmpty(subrepeatpath) || !(subrepeatpath.IndexOf("col.")>-1)))
 			{
 				string key =  StringHelper.V(subrepeatpath,subrepeatpath.IndexOf("col.")+4);
 
@@ -207,17 +207,17 @@ namespace FacebookConnector {
 		/// </summary>
 		private void ValidateTarget() {
 			string targetrequired =  "";
-			if (!(Strings.vN(Context.wn("targetrequired"))))
+			if (!(Strings.IsNullOrEmpty(Context.wn("targetrequired"))))
 			{
 				targetrequired = Context.wn("targetrequired");
 			}
 
-			if (!(!Strings.vN(AccessTokenHelper.b(Connection))))
+			if (!(!Strings.IsNullOrEmpty(AccessTokenHelper.b(Connection))))
 			{
 				throw MessageLocalizer.CreateException("OperationException", "The OAuth Access Token must be specified to perform this operation.", new object[] {});
 			}
 
-			if (!(!targetrequired.Equals("true") || !Strings.vN(Target)))
+			if (!(!targetrequired.Equals("true") || !Strings.IsNullOrEmpty(Target)))
 			{
 				throw MessageLocalizer.CreateException("OperationException", "A target must be specified to perform this operation.", new object[] {});
 			}
@@ -274,20 +274,20 @@ namespace FacebookConnector {
 		    for (int i = 0; i < Columns.x (); i++) {
 			    // Only columns that carry an aggregate xpath add a pair; the '#' names add one
 			    // entry per column, with path and name kept side by side.
-			    if (!(Strings.vN (Columns.mR (i, "other:aggregatexpath")))) {
+			    if (!(Strings.IsNullOrEmpty (Columns.mR (i, "other:aggregatexpath")))) {
 				    this.RequestParams.hQ ("RelativeAggregateXPaths#", Columns.mR (i, "other:aggregatexpath"));
 				    this.RequestParams.hQ ("RelativeAggregateXPathName#", Columns.mR (i, "other:internalcolumnname"));
 			    }
 		    }
 		}
 		private void SetTargetAndFormat() {
-			if (!(Strings.vN (Target))) {
+			if (!(Strings.IsNullOrEmpty (Target))) {
 				this.RequestParams.hQ ("Target", Target);
 			}
 
 			// Defaults to "xml" when AggregateFormat is not set; a set value is lower-cased.
 			string af =  "xml";
-			if (!(Strings.vN (Connection.GetConnectionProperty ("AggregateFormat")))) {
+			if (!(Strings.IsNullOrEmpty (Connection.GetConnectionProperty ("AggregateFormat")))) {
 				af = Connection.GetConnectionProperty ("AggregateFormat").ToLower ();
 			}
 			this.RequestParams.hQ ("AggregateFormat", af);
@@ -299,11 +299,11 @@ namespace FacebookConnector {
 		/// </summary>
 		private void PrepareRelation(string authenticateAsPage, CountingMap<string, string> p) {
 			string RelationType =  "";
-			if (!(Strings.vN (Context.wn ("RelationType")))) {
+			if (!(Strings.IsNullOrEmpty (Context.wn ("RelationType")))) {
 				RelationType = Context.wn ("RelationType");
 			}
 
-			if (!(Strings.vN (Context.wn ("operationname")) || !Context.wn ("operationname").Equals ("facebookSearch")))
+			if (!(Strings.IsNullOrEmpty (Context.wn ("operationname")) || !Context.wn ("operationname").Equals ("facebookSearch")))
 			{
 				ActiveRequest = new EntityGet();
 			}
@@ -450,7 +450,7 @@ namespace FacebookConnector {
 		/// Limit unset; e.g. ("posts", 150) sets nothing, ("feed", 40) sets 40.
 		/// </summary>
 		private void SetLimit(string c, int p) {
-			if (Strings.vN (this.RequestParams.wf ("limit"))) {
+			if (Strings.IsNullOrEmpty (this.RequestParams.wf ("limit"))) {
 				if (!(!c.Equals ("comments") || p > 1000)) {
 					this.RequestParams.hQ ("Limit", p.ToString ());
 				} else if (!(!c.Equals ("adcreatives") || p > 500)) {
@@ -469,7 +469,7 @@ namespace FacebookConnector {
 				ActiveRequest = new EntityGet();
 			}
 			// Only an explicit target other than "me" switches to the owned ad accounts relation.
-			if (!(Strings.vN(this.RequestParams.wf("target")) || this.RequestParams.wf("target").Equals("me")))
+			if (!(Strings.IsNullOrEmpty(this.RequestParams.wf("target")) || this.RequestParams.wf("target").Equals("me")))
 			{
 				this.RequestParams.hQ("relationtype", "owned_ad_accounts");
 			}
@@ -479,17 +479,17 @@ namespace FacebookConnector {
 
 			// Throws only when both Target and the oauthclientid property are empty; otherwise the
 			// client id stands in for a missing target.
-			if (!(!Strings.vN(Target) || !Strings.vN(Connection.GetConnectionProperty("oauthclientid"))))
+			if (!(!Strings.IsNullOrEmpty(Target) || !Strings.IsNullOrEmpty(Connection.GetConnectionProperty("oauthclientid"))))
 			{
 				throw MessageLocalizer.CreateException("OperationException", "A target must be specified to perform this operation.", new object[] { "authorizedadaccounts" });
 			}
 
-			if (Strings.vN(Target))
+			if (Strings.IsNullOrEmpty(Target))
 			{
 				targets.Add(Connection.GetConnectionProperty("oauthclientid"));
 			}
 
-			if (!(Strings.vN(Context.wn("business"))))
+			if (!(Strings.IsNullOrEmpty(Context.wn("business"))))
 			{
 				this.RequestParams.hQ("business", Context.wn("business"));
 			}
@@ -500,7 +500,7 @@ namespace FacebookConnector {
 			{
 				ActiveRequest = new EntityGet();
 			}
-			else if (Strings.vN (Target))
+			else if (Strings.IsNullOrEmpty (Target))
 			{
 				throw MessageLocalizer.CreateException ("OperationException", "Either an Id or a target must be specified to retrieve {0}.", new object[] {"acreatives"});
 			}
@@ -514,7 +514,7 @@ namespace FacebookConnector {
 			{
 				ActiveRequest = new EntityGet();
 			}
-			else if (Strings.vN (Target))
+			else if (Strings.IsNullOrEmpty (Target))
 			{
 				throw MessageLocalizer.CreateException ("OperationException", "Either an Id or a target must be specified to retrieve {0}.", new object[] {"adsets"});
 			}
@@ -532,7 +532,7 @@ namespace FacebookConnector {
 				this.RequestParams.hQ ("target", Target);
 
 			}
-			else if (!(Strings.vN (Target)))
+			else if (!(Strings.IsNullOrEmpty (Target)))
 			{
 				this.RequestParams.hQ ("target", Target);
 			}
@@ -547,7 +547,7 @@ namespace FacebookConnector {
 			{
 				ActiveRequest = new EntityGet();
 			}
-			else if (!(Strings.vN (Target)))
+			else if (!(Strings.IsNullOrEmpty (Target)))
 			{
 				this.RequestParams.hQ ("target", Target);
 			} 
@@ -562,7 +562,7 @@ namespace FacebookConnector {
 			{
 				ActiveRequest = new EntityGet();
 			}
-			else if (Strings.vN (Target))
+			else if (Strings.IsNullOrEmpty (Target))
 			{
 				throw MessageLocalizer.CreateException ("OperationException", "Either an Id or a target must be specified to retrieve {0}.", new object[] {"ads"});
 			}
@@ -590,7 +590,7 @@ namespace FacebookConnector {
 			{
 				ActiveRequest = new EntityGet();
 			}
-			else if (Strings.vN (Target))
+			else if (Strings.IsNullOrEmpty (Target))
 			{
 				throw MessageLocalizer.CreateException ("OperationException", "Either an Id or a target must be specified to retrieve {0}.", new object[] {"adlabels"});
 			}
@@ -615,7 +615,7 @@ namespace FacebookConnector {
 		/// dates, status filter and options are derived from the query.
 		/// </summary>
 		private void PrepareAdInsights(CountingMap<string, string> where) {
-			if (!(Strings.vN (Target))) 
+			if (!(Strings.IsNullOrEmpty (Target))) 
 			{
 				ActiveRequest = new InsightsSearch ();
 				CountingMap<string, ItemList<string>> possibleValues =  Batch.GetBreakdownMap (Query.GetStatement (), Columns);
@@ -675,13 +675,13 @@ namespace FacebookConnector {
 				// An explicit start date takes priority over datepreset; without an end date, the
 				// until value comes from ProviderDateTime.k(). E.g. since 2020-01-01 with no end
 				// gives {'since':'2020-01-01', 'until':<k() date>}.
-				if (!(Strings.vN (sinceDate)))
+				if (!(Strings.IsNullOrEmpty (sinceDate)))
 				{
 					try
 					{
 						ProviderDateTime bd =  new ProviderDateTime ();
 						ProviderDateTime sinceDateObj =  bd.l (sinceDate, false, true);
-						ProviderDateTime untilDateObj =  Strings.vN (untilDate) ? ProviderDateTime.k () : bd.l (untilDate, false, true);
+						ProviderDateTime untilDateObj =  Strings.IsNullOrEmpty (untilDate) ? ProviderDateTime.k () : bd.l (untilDate, false, true);
 						string timeInterval =  "{'since':'" + sinceDateObj.id ("yyyy-MM-dd") + "', 'until':'" + untilDateObj.id ("yyyy-MM-dd") + "'}";
 						this.RequestParams.hQ ("TimeInterval", timeInterval);
 					}
@@ -841,7 +841,7 @@ namespace FacebookConnector {
 			{
 				ActiveRequest = new EntityGet();
 			}
-			else if (Strings.vN (Target))
+			else if (Strings.IsNullOrEmpty (Target))
 			{
 				throw MessageLocalizer.CreateException ("OperationException", "Either an Id or a target must be specified to retrieve {0}.", new object[] {"campaigns"});
 			}
@@ -853,7 +853,7 @@ namespace FacebookConnector {
 			{
 				ActiveRequest = new EntityGet();
 			}
-			else if (Strings.vN (Target))
+			else if (Strings.IsNullOrEmpty (Target))
 			{
 				throw MessageLocalizer.CreateException ("OperationException", "Either an Id or a target must be specified to retrieve {0}.", new object[] {"comments"});
 			}
@@ -903,9 +903,9 @@ namespace FacebookConnector {
 				ActiveRequest = new EntityGet();
 				return;
 			}
-			else if (Strings.vN (Target))
+			else if (Strings.IsNullOrEmpty (Target))
 			{
-				if (!(Strings.vN (AccessTokenHelper.b (Connection))))
+				if (!(Strings.IsNullOrEmpty (AccessTokenHelper.b (Connection))))
 				{
 					this.RequestParams.hQ ("Target", "me");
 					return;
@@ -923,9 +923,9 @@ namespace FacebookConnector {
 				ActiveRequest = new EntityGet();
 				return;
 			}
-			else if (Strings.vN (Target))
+			else if (Strings.IsNullOrEmpty (Target))
 			{
-				if (!(Strings.vN (AccessTokenHelper.b (Connection))))
+				if (!(Strings.IsNullOrEmpty (AccessTokenHelper.b (Connection))))
 				{
 					this.RequestParams.hQ ("Target", "me");
 					return;
@@ -938,9 +938,9 @@ namespace FacebookConnector {
 			
 		}
 		private void PrepareFeed(CountingMap<string, string> where) {
-			if (Strings.vN (Target))
+			if (Strings.IsNullOrEmpty (Target))
 			{
-				if (!(Strings.vN (AccessTokenHelper.b (Connection))))
+				if (!(Strings.IsNullOrEmpty (AccessTokenHelper.b (Connection))))
 				{
 					this.RequestParams.hQ ("Target", "me");
 					return;
@@ -965,7 +965,7 @@ namespace FacebookConnector {
 			{
 				ActiveRequest = new InsightsConnector();
 			}
-			else if (Strings.vN (Target))
+			else if (Strings.IsNullOrEmpty (Target))
 			{
 				throw MessageLocalizer.CreateException ("OperationException", "Either an Id or a target must be specified to retrieve {0}.", new object[] {"insights"});
 			}
@@ -976,7 +976,7 @@ namespace FacebookConnector {
 			{
 				ActiveRequest = new EntityGet();
 			}
-			else if (Strings.vN (Target))
+			else if (Strings.IsNullOrEmpty (Target))
 			{
 				throw MessageLocalizer.CreateException ("OperationException", "Either an Id or a target must be specified to retrieve {0}.", new object[] {"leads"});
 			}
@@ -1011,9 +1011,9 @@ namespace FacebookConnector {
 			this.RequestParams.hQ ("ExtraUrlParameters", extraUrlParameters);
 		}
 		private void PrepareLikes(CountingMap<string, string> where) {
-			if (Strings.vN (Target))
+			if (Strings.IsNullOrEmpty (Target))
 			{
-				if (!(Strings.vN (AccessTokenHelper.b (Connection))))
+				if (!(Strings.IsNullOrEmpty (AccessTokenHelper.b (Connection))))
 				{
 					this.RequestParams.hQ ("Target", "me");
 					return;
@@ -1031,14 +1031,14 @@ namespace FacebookConnector {
 			{
 				ActiveRequest = new EntityGet();
 			}
-			else if (Strings.vN (Target))
+			else if (Strings.IsNullOrEmpty (Target))
 			{
 				throw MessageLocalizer.CreateException ("OperationException", "Either an Id or a target must be specified to retrieve {0}.", new object[] {"messages"});
 			}
 		}
 
 		private void PrepareNewsFeed(string o, CountingMap<string, string> p) {
-			if (!(Strings.vN (o)))
+			if (!(Strings.IsNullOrEmpty (o)))
 			{
 				this.RequestParams.hQ ("RelationType", "feed");
 
@@ -1065,7 +1065,7 @@ namespace FacebookConnector {
 			{
 				this.RequestParams.hQ ("ID", where.H ("id[=]"));
 			}
-			else if (!(where.Contains ("target[=]") || !Strings.vN (Target)))
+			else if (!(where.Contains ("target[=]") || !Strings.IsNullOrEmpty (Target)))
 			{
 				this.RequestParams.hQ ("RelationType", "accounts");
 				ActiveRequest = new RelationSearch();
@@ -1079,7 +1079,7 @@ namespace FacebookConnector {
 			// of the authenticated user.
 			ActiveRequest = new RelationSearch();
 
-			if (!(Strings.vN (Target)))
+			if (!(Strings.IsNullOrEmpty (Target)))
 			{
 				this.RequestParams.hQ ("Target", Target);
 				this.RequestParams.hQ ("RelationType", "photos");
@@ -1103,7 +1103,7 @@ namespace FacebookConnector {
 				ActiveRequest = new EntityGet();
 				return;
 			}
-			else if (Strings.vN (Target))
+			else if (Strings.IsNullOrEmpty (Target))
 			{
 				throw MessageLocalizer.CreateException ("OperationException", "Either an Id or a target must be specified to retrieve {0}.", new object[] {"stats"});
 			}
@@ -1137,14 +1137,14 @@ namespace FacebookConnector {
 					this.RequestParams.hQ ("fields", sb.ToString ());
 				}
 			}
-			else if (Strings.vN (Target))
+			else if (Strings.IsNullOrEmpty (Target))
 			{
-				if (!(Strings.vN (AccessTokenHelper.b (Connection))))
+				if (!(Strings.IsNullOrEmpty (AccessTokenHelper.b (Connection))))
 				{
 					this.RequestParams.hQ ("Target", "me");
 					// When authenticating as a page, the "me" target lists published posts
 					// instead.
-					if (!(Strings.vN (Connection.GetConnectionProperty ("AuthenticateAsPage"))))
+					if (!(Strings.IsNullOrEmpty (Connection.GetConnectionProperty ("AuthenticateAsPage"))))
 					{
 						this.RequestParams.hQ ("RelationType", "published_posts");
 					}

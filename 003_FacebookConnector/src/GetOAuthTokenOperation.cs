@@ -30,7 +30,7 @@ namespace FacebookConnector
     public void Execute(IRequestContext context) {
         Begin(context);
         string V;
-        bool flag = Strings.vN(context.wn("CallbackUrl"));
+        bool flag = Strings.IsNullOrEmpty(context.wn("CallbackUrl"));
         if (!flag) {
             // A trailing slash is added to the callback so it matches the redirect registered with
             // Facebook.
@@ -38,17 +38,17 @@ namespace FacebookConnector
             this.RequestParams.hQ("callback_url", V);
         }
         this.RequestParams.hQ("auth_type", context.wn("AuthType"));
-        flag = Strings.vN(context.wn("Permissions"));
+        flag = Strings.IsNullOrEmpty(context.wn("Permissions"));
         if (!flag) {
             this.RequestParams.hQ("Scope", context.wn("Permissions"));
         } else {
-            flag = Strings.vN(Connection.GetConnectionProperty("Permissions"));
+            flag = Strings.IsNullOrEmpty(Connection.GetConnectionProperty("Permissions"));
             if (!flag) {
                 this.RequestParams.hQ("Scope", Connection.GetConnectionProperty("Permissions"));
             } else {
                 // The shorter default scope applies when both oauthclientid and oauthclientsecret
                 // are set; otherwise the broader default scope is requested.
-                flag = !Strings.vN(Connection.GetConnectionProperty("oauthclientid")) || !Strings.vN(Connection.GetConnectionProperty("oauthclientsecret"));
+                flag = !Strings.IsNullOrEmpty(Connection.GetConnectionProperty("oauthclientid")) || !Strings.IsNullOrEmpty(Connection.GetConnectionProperty("oauthclientsecret"));
                 if (!flag) {
                     this.RequestParams.hQ("Scope", "public_profile,email,manage_pages,read_insights,ads_read,business_management");
                 } else {
@@ -66,7 +66,7 @@ namespace FacebookConnector
         }
         // An existing AccessToken is returned directly with the persisted expiry, and the OAuth
         // exchange is skipped.
-        flag = Strings.vN(this.RequestParams.wf("AccessToken"));
+        flag = Strings.IsNullOrEmpty(this.RequestParams.wf("AccessToken"));
         if (!flag) {
             context.eB("ExpiresIn", Connection.GetConnectionProperty("_persist_oauthexpiresin"));
             context.eB("oauthaccesstoken", this.RequestParams.wf("AccessToken"));

@@ -31,7 +31,7 @@ namespace FacebookConnector
             }
             else
             {
-                bool isFeedWithoutTarget = ("feed".Equals(model.wn("relationtype")) && Strings.vN(Target));
+                bool isFeedWithoutTarget = ("feed".Equals(model.wn("relationtype")) && Strings.IsNullOrEmpty(Target));
                 if (isFeedWithoutTarget)
                 {
                     RequestParams.hQ("Target", "me");
@@ -55,24 +55,24 @@ namespace FacebookConnector
         {
             bool targetRequired = false;
             string target;
-            if (!Strings.vN(mirorelModel.wn("targetrequired")))
+            if (!Strings.IsNullOrEmpty(mirorelModel.wn("targetrequired")))
             {
                 targetRequired = Strings.xj(mirorelModel.wn("targetrequired"), false);
             }
             target = AccessTokenHelper.G(mirorelModel, config);
-            if (Strings.vN(target) && !Strings.vN(mirorelModel.wn("defaulttarget")))
+            if (Strings.IsNullOrEmpty(target) && !Strings.IsNullOrEmpty(mirorelModel.wn("defaulttarget")))
             {
                 target = mirorelModel.wn("defaulttarget");
             }
-            if (Strings.vN(AccessTokenHelper.b(config)))
+            if (Strings.IsNullOrEmpty(AccessTokenHelper.b(config)))
             {
                 throw MessageLocalizer.CreateException("InsertOperationException", "The OAuth Access Token must be specified to perform this operation.", new object[0]);
             }
-            if (targetRequired && Strings.vN(target))
+            if (targetRequired && Strings.IsNullOrEmpty(target))
             {
                 throw MessageLocalizer.CreateException("InsertOperationException", "A target must be specified to perform this operation.", new object[0]);
             }
-            if ("adreportschedules".Equals(mirorelModel.wn("relationtype")) && Strings.vN(mirorelModel.wn("accountid")))
+            if ("adreportschedules".Equals(mirorelModel.wn("relationtype")) && Strings.IsNullOrEmpty(mirorelModel.wn("accountid")))
             {
                 throw MessageLocalizer.CreateException("InsertOperationException", "You must specify an AdAccountId to schedule a report.", new object[0]);
             }

@@ -76,19 +76,19 @@ namespace FacebookConnector
     {
       // Both the client id and the client secret must be non-empty; either one missing fails the
       // check.
-      bool isValid = !Strings.vN(connection.GetConnectionProperty("OAuthClientId")) && !Strings.vN(connection.GetConnectionProperty("OAuthClientSecret"));
+      bool isValid = !Strings.IsNullOrEmpty(connection.GetConnectionProperty("OAuthClientId")) && !Strings.IsNullOrEmpty(connection.GetConnectionProperty("OAuthClientSecret"));
       if (!isValid)
       {
         throw MessageLocalizer.CreateException("CreateAppInsightSchemaException", "You must be using your own Facebook App to create and retrieve App Insights. Specify the OAuthClientId and OAuthClientSecret connection properties.", new object[0]);
       }
-      isValid = !Strings.vN(AccessTokenHelper.b(connection));
+      isValid = !Strings.IsNullOrEmpty(AccessTokenHelper.b(connection));
       if (!isValid)
       {
         throw MessageLocalizer.CreateException("CreateAppInsightSchemaException", "The OAuth Access Token must be specified to perform this operation.", new object[0]);
       }
 
       // Location is required because WriteSchemaFile builds the output path from the connection.
-      isValid = !Strings.vN(connection.GetConnectionProperty("Location"));
+      isValid = !Strings.IsNullOrEmpty(connection.GetConnectionProperty("Location"));
       if (!isValid)
       {
         throw MessageLocalizer.CreateException("CreateAppInsightSchemaException", "You must specify the Location connection string property to indicate where the schema file will be saved.", new object[0]);
@@ -114,7 +114,7 @@ namespace FacebookConnector
 
       // A caller-supplied description always wins; the built-in text is used only when none is
       // given.
-      bool noDescription = Strings.vN(description);
+      bool noDescription = Strings.IsNullOrEmpty(description);
       if (noDescription)
       {
         description = GetInsightDescription(appInsight);
@@ -588,7 +588,7 @@ namespace FacebookConnector
       // GetSupportedPeriods decides the default; "daily" comes first in every non-empty list.
       string defaultPeriod = periods[0];
       //when both dates are given, prefer the range period if the insight supports it
-      if (!Strings.vN(start) && !Strings.vN(end))
+      if (!Strings.IsNullOrEmpty(start) && !Strings.IsNullOrEmpty(end))
       {
         var candidates = periods;
         for (int index = 0; index < candidates.Length; index++)

@@ -42,10 +42,10 @@ namespace FacebookConnector {
             var isVideo = Strings.xj(pLstInputs.wn("IsVideo"), false);
             
             var s = pLstInputs.wn("URL");
-            if(Strings.vN(s)){
+            if(Strings.IsNullOrEmpty(s)){
               string id = pLstInputs.wn("ID");
-              if(Strings.vN(id)){
-                if(Strings.vN(pLstInputs.wn("Target")) || Strings.vN(pLstInputs.wn("Period")) || Strings.vN(pLstInputs.wn("InsightName"))){
+              if(Strings.IsNullOrEmpty(id)){
+                if(Strings.IsNullOrEmpty(pLstInputs.wn("Target")) || Strings.IsNullOrEmpty(pLstInputs.wn("Period")) || Strings.IsNullOrEmpty(pLstInputs.wn("InsightName"))){
                   throw MessageLocalizer.CreateException("GetInsightException", "To retrieve an insights, you must specify the target, insight name, and period.", new object[0]);
                 }
                 string pth = "/insights";
@@ -58,19 +58,19 @@ namespace FacebookConnector {
                 id = pLstInputs.wn("Target") + pth;
               }
               var query = new NameValueTable();
-              if(!Strings.vN(pLstInputs.wn("InsightName"))){
+              if(!Strings.IsNullOrEmpty(pLstInputs.wn("InsightName"))){
                 query.O("metric",pLstInputs.wn("InsightName"));
               }
-              if(!Strings.vN(pLstInputs.wn("Period"))){
+              if(!Strings.IsNullOrEmpty(pLstInputs.wn("Period"))){
                 query.O("period",pLstInputs.wn("Period"));
               }
               // Both ends of the date range pass through NormalizeId before being sent as since
               // and until.
-              if(!Strings.vN(pLstInputs.wn("Fromdatetime"))){
+              if(!Strings.IsNullOrEmpty(pLstInputs.wn("Fromdatetime"))){
                 query.O("since", NormalizeId(pLstInputs.wn("Fromdatetime")));
                 
               }
-              if(!Strings.vN(pLstInputs.wn("ToDateTime"))){
+              if(!Strings.IsNullOrEmpty(pLstInputs.wn("ToDateTime"))){
                 query.O("until", NormalizeId(pLstInputs.wn("ToDateTime")));
                 
               }
@@ -86,14 +86,14 @@ namespace FacebookConnector {
             String secret = pLstInputs.wn("client_secret");
             // Skips the token when the URL already has one, such as a paging link; the ? or &
             // choice keeps the query well-formed.
-            if(s.IndexOf("access_token=") < 0 && !Strings.vN(accessToken)){
+            if(s.IndexOf("access_token=") < 0 && !Strings.IsNullOrEmpty(accessToken)){
               s += (s.IndexOf("?") == -1 ? "?" : "&");
               s = s + "access_token=" + Strings.vR(accessToken);
             }
             
             // The proof is on by default and needs both the access token and the secret. It is an
             // HMAC-SHA256 of the token keyed by the secret.
-            if(!Strings.vN(accessToken) && !Strings.vN(secret) && Strings.xj(pLstInputs.wn("UseAppsecretProof"),true)){
+            if(!Strings.IsNullOrEmpty(accessToken) && !Strings.IsNullOrEmpty(secret) && Strings.xj(pLstInputs.wn("UseAppsecretProof"),true)){
                 try{//Proof
                     var appsecret_proof = Strings.wy(global::CryptoHelper.b(CryptoHelper.ComputeHmacSha256(Strings.LA(accessToken),Strings.LA(secret)), 8));
                     // Always appended with &, which relies on the URL already holding a ? by this

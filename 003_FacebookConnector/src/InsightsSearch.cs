@@ -17,12 +17,12 @@ namespace FacebookConnector
         public void Execute(IRequestContext context) {
             requestContext = context;
             string method = context.wn("Method");
-            bool skip = Strings.vN(method) || !method.Equals("POST");
+            bool skip = Strings.IsNullOrEmpty(method) || !method.Equals("POST");
             if (!skip) {
                 SetJsonRoot("/json");
             } else {
                 SetJsonRoot("/json/data");
-                bool noExtraXPaths = Strings.vN(context.wn("ExtraXPaths"));
+                bool noExtraXPaths = Strings.IsNullOrEmpty(context.wn("ExtraXPaths"));
                 if (!noExtraXPaths) {
                     // ExtraXPaths is a comma-separated list. Each entry is added as an entity path
                     // next to the main root.
@@ -47,12 +47,12 @@ namespace FacebookConnector
             // ReportRunId takes precedence over Target. When it is set, the request goes to the
             // report run's own insights.
             string target = context.wn("ReportRunId");
-            skip = !Strings.vN(target);
+            skip = !Strings.IsNullOrEmpty(target);
             if (!skip) {
                 target = context.wn("Target");
             }
             string url = context.wn("URL");
-            skip = !Strings.vN(url);
+            skip = !Strings.IsNullOrEmpty(url);
             if (!skip) {
                 url = string.Format("https://graph.facebook.com/v{0}/", (object)context.wn("Version")) + target + "/";
                 // When ReportRunId is set, AppendInsightsParameters adds nothing after
@@ -62,11 +62,11 @@ namespace FacebookConnector
             string accessToken = context.wn("AccessToken");
             string clientSecret = context.wn("client_secret");
             // A URL that already has an access_token, such as a paging link, is left unchanged.
-            skip = url.IndexOf("access_token=") >= 0 || Strings.vN(accessToken);
+            skip = url.IndexOf("access_token=") >= 0 || Strings.IsNullOrEmpty(accessToken);
             if (!skip) {
                 url = url + "&access_token=" + Strings.vR(accessToken);
             }
-            skip = Strings.vN(accessToken) || Strings.vN(clientSecret) || !Strings.xj(context.wn("UseAppsecretProof"), true);
+            skip = Strings.IsNullOrEmpty(accessToken) || Strings.IsNullOrEmpty(clientSecret) || !Strings.xj(context.wn("UseAppsecretProof"), true);
             if (!skip) {
                 {
                     try {
@@ -89,10 +89,10 @@ namespace FacebookConnector
         /// </summary>
         public string AppendInsightsParameters(IRequestContext context, string url) {
             url = url + "insights?";
-            bool skip = !Strings.vN(context.wn("ReportRunId"));
+            bool skip = !Strings.IsNullOrEmpty(context.wn("ReportRunId"));
             if (!skip) {
                 int limit = 50;
-                skip = Strings.vN(context.wn("Limit"));
+                skip = Strings.IsNullOrEmpty(context.wn("Limit"));
                 if (!skip) {
                     {
                         try {
@@ -111,60 +111,60 @@ namespace FacebookConnector
                 } else {
                     url = url + "&limit=50";
                 }
-                skip = Strings.vN(context.wn("Breakdowns"));
+                skip = Strings.IsNullOrEmpty(context.wn("Breakdowns"));
                 if (!skip) {
                     // Breakdowns, ActionBreakdowns, Level and ActionAttributionWindows are sent
                     // without encoding, unlike Fields and Filter. Comma lists therefore reach the
                     // URL as they were typed.
                     url = url + "&breakdowns=" + context.wn("Breakdowns");
                 }
-                skip = Strings.vN(context.wn("ActionBreakdowns"));
+                skip = Strings.IsNullOrEmpty(context.wn("ActionBreakdowns"));
                 if (!skip) {
                     url = url + "&action_breakdowns=" + context.wn("ActionBreakdowns");
                 }
-                skip = Strings.vN(context.wn("Level"));
+                skip = Strings.IsNullOrEmpty(context.wn("Level"));
                 if (!skip) {
                     url = url + "&level=" + context.wn("Level");
                 }
-                skip = Strings.vN(context.wn("ActionAttributionWindows"));
+                skip = Strings.IsNullOrEmpty(context.wn("ActionAttributionWindows"));
                 if (!skip) {
                     url = url + "&action_attribution_windows=" + context.wn("ActionAttributionWindows");
                 }
-                skip = Strings.vN(context.wn("Fromdatetime"));
+                skip = Strings.IsNullOrEmpty(context.wn("Fromdatetime"));
                 if (!skip) {
                     url = url + "&since=" + NormalizeId(context.wn("Fromdatetime"));
                 }
-                skip = Strings.vN(context.wn("ToDateTime"));
+                skip = Strings.IsNullOrEmpty(context.wn("ToDateTime"));
                 if (!skip) {
                     url = url + "&until=" + NormalizeId(context.wn("ToDateTime"));
                 }
-                skip = Strings.vN(context.wn("Offset"));
+                skip = Strings.IsNullOrEmpty(context.wn("Offset"));
                 if (!skip) {
                     url = url + "&offset=" + NormalizeId(context.wn("Offset"));
                 }
-                skip = Strings.vN(context.wn("Fields"));
+                skip = Strings.IsNullOrEmpty(context.wn("Fields"));
                 if (!skip) {
                     url = url + "&fields=" + Strings.vR(context.wn("Fields"));
                 }
-                skip = Strings.vN(context.wn("Filter"));
+                skip = Strings.IsNullOrEmpty(context.wn("Filter"));
                 if (!skip) {
                     url = url + "&filtering=" + Strings.vR(context.wn("Filter"));
                 }
-                skip = Strings.vN(context.wn("TimeInterval"));
+                skip = Strings.IsNullOrEmpty(context.wn("TimeInterval"));
                 if (!skip) {
                     // TimeInterval is a JSON-like object and is URL-encoded as a whole. For
                     // example, {since, until} becomes one encoded value.
                     url = url + "&time_range=" + Strings.vR(context.wn("TimeInterval"));
                 }
-                skip = Strings.vN(context.wn("TimeIncrement"));
+                skip = Strings.IsNullOrEmpty(context.wn("TimeIncrement"));
                 if (!skip) {
                     url = url + "&time_increment=" + Strings.vR(context.wn("TimeIncrement"));
                 }
-                skip = Strings.vN(context.wn("DatePreset"));
+                skip = Strings.IsNullOrEmpty(context.wn("DatePreset"));
                 if (!skip) {
                     url = url + "&date_preset=" + Strings.vR(context.wn("DatePreset"));
                 }
-                skip = Strings.vN(context.wn("ExtraUrlParameters"));
+                skip = Strings.IsNullOrEmpty(context.wn("ExtraUrlParameters"));
                 if (!skip) {
                     // As with the relation search, a missing leading "&" is added before the extra
                     // parameters.

@@ -169,7 +169,7 @@ namespace FacebookConnector
 							}
 							else
 							{
-								if (FacebookConnector.Strings.vN(b) || (akn.F() != 0 && akn.F() != 1))
+								if (FacebookConnector.Strings.IsNullOrEmpty(b) || (akn.F() != 0 && akn.F() != 1))
 								{
 									if (!aggregate.d())
 									{
@@ -200,7 +200,7 @@ namespace FacebookConnector
 		{
 			// Empty values closing a pending key inside an aggregate only fill an indexed column,
 			// not the normal value path.
-			if (IsKeyPending && FacebookConnector.Strings.vN(b))
+			if (IsKeyPending && FacebookConnector.Strings.IsNullOrEmpty(b))
 			{
 				if (ExpectingRoot)
 				{

@@ -169,7 +169,7 @@ namespace FacebookConnector
 		{
 			try
 			{
-				bool f = FacebookConnector.Strings.vN(e);
+				bool f = FacebookConnector.Strings.IsNullOrEmpty(e);
 				if (!aggregate.G())
 				{
 					if (e.Equals("]"))
@@ -253,7 +253,7 @@ namespace FacebookConnector
 		protected internal override void ProcessValue(string e)
 		{
 			string f = base.V.d(akf);
-			if (!akl && !FacebookConnector.Strings.vN(ake) && ake.Equals(f))
+			if (!akl && !FacebookConnector.Strings.IsNullOrEmpty(ake) && ake.Equals(f))
 			{
 				akk = h;
 			}

@@ -125,11 +125,11 @@ namespace FacebookConnector
 					base.EndToken(b);
 					// Only non-empty tokens pushed a segment, so only they pop one; popping on an
 					// empty token would cut the parent path.
-					if (!Strings.vN(b))
+					if (!Strings.IsNullOrEmpty(b))
 					{
 						Pop();
 					}
-					if (IsAggregated && Y.d() && Strings.vN(b) && akf.W() == Y.G().Length)
+					if (IsAggregated && Y.d() && Strings.IsNullOrEmpty(b) && akf.W() == Y.G().Length)
 					{
 						UpdateCounters(false);
 					}
@@ -145,7 +145,7 @@ namespace FacebookConnector
 		{
 			// An empty token inside an array is a primitive element; it is stored under the
 			// "path[n]" key when that exact key was requested.
-			if (ExpectingRoot && Strings.vN(b))
+			if (ExpectingRoot && Strings.IsNullOrEmpty(b))
 			{
 				int e = akn.G() - 1;
 				string f = base.V.d(PathBuffer) + "[" + akn.O(e) + "]";
@@ -200,7 +200,7 @@ namespace FacebookConnector
 				b.wX(Y.y());
 				// In mode 2 a row is emitted only when no index prefix is set or the key column
 				// has a value, so rows without a key are dropped.
-				if (((Mode != 2) || FacebookConnector.Strings.vN(indexPrefix) || ((keyColumn >= 0) && (!FacebookConnector.Strings.vN(b.wf(keyColumn))))))
+				if (((Mode != 2) || FacebookConnector.Strings.IsNullOrEmpty(indexPrefix) || ((keyColumn >= 0) && (!FacebookConnector.Strings.IsNullOrEmpty(b.wf(keyColumn))))))
 				{
 					if (base.M == null)
 					{
@@ -278,7 +278,7 @@ namespace FacebookConnector
 								// start.
 								if ((e.Length + (b ? 2 : 0)) == Y.G().Length)
 								{
-									if (!FacebookConnector.Strings.vN(indexPrefix))
+									if (!FacebookConnector.Strings.IsNullOrEmpty(indexPrefix))
 									{
 										string z = e.ToString() + "/" + indexPrefix + KeyName;
 										if (ajz.ContainsKey(z))
@@ -317,7 +317,7 @@ namespace FacebookConnector
 									string ad = StringHelper.u(e, 0, e.LastIndexOf("/")) + "/" + StreamBase.L;
 									if (Y.G().Equals(ad))
 									{
-										if (!FacebookConnector.Strings.vN(indexPrefix))
+										if (!FacebookConnector.Strings.IsNullOrEmpty(indexPrefix))
 										{
 											string z = Y.G() + "/" + indexPrefix + KeyName;
 											if (ajz.ContainsKey(z))

@@ -49,7 +49,7 @@ namespace FacebookConnector {
       	string msg = b;
       	if ( a.Equals(Localization.apu) ){
       		string msg2 = translations.H(b);
-      		if ( !Strings.vN(msg2)){
+      		if ( !Strings.IsNullOrEmpty(msg2)){
       			msg = msg2;
       		}
       	}

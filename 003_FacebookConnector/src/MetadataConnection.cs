@@ -371,7 +371,7 @@ namespace FacebookConnector {
             bool isUnique = Strings.xj(row.wf("IsUnique"), false);
 
             // An unnamed index is named after its column, e.g. column "id" gives "id_Index".
-            if(Strings.vN(indexName)) {
+            if(Strings.IsNullOrEmpty(indexName)) {
               indexName = columnName + "_Index";
             }
             // count tracks how many rows share an index name: first "pk" row stores 1, second
@@ -434,7 +434,7 @@ namespace FacebookConnector {
             string procedureName = row.wf("ProcedureName");
             string procedureType = row.wf("ProcedureType");
             // A blank type is reported as "PROCEDURE".
-            if (Strings.vN(procedureType)) {
+            if (Strings.IsNullOrEmpty(procedureType)) {
               procedureType = "PROCEDURE";
             }
             String description = row.wf("Description");
@@ -503,13 +503,13 @@ namespace FacebookConnector {
             string schemaName = row.wf("BaseSchemaName");
             string proc = row.wf("ProcedureName");
             // Rows with no procedure name are skipped and take no ordinal.
-            if (!Strings.vN(proc)) {
+            if (!Strings.IsNullOrEmpty(proc)) {
               string parameterName = row.wf("ParameterName");
               string direction = row.wf("Direction");
               string dataTypeName = row.wf("DataTypeName");
               string columnSize = row.wf("ColumnSize");
               // A blank size is sent as "2000".
-              if (Strings.vN(columnSize)) {
+              if (Strings.IsNullOrEmpty(columnSize)) {
                 columnSize = "2000";
               }
               string scale = row.wf("NumericScale");
@@ -711,12 +711,12 @@ namespace FacebookConnector {
         IParameterBag row = rows.RK(i);
         string dataType = row.wf("DataTypeName");
         // DataTypeName falls back to SystemDataType before type resolution.
-        if (Strings.vN(dataType)) {
+        if (Strings.IsNullOrEmpty(dataType)) {
           dataType = row.wf("SystemDataType");
         }
         dataType = ResolveColumnType(dataType);
         string reference = row.wf("References");
-        bool hasReference = !Strings.vN(reference);
+        bool hasReference = !Strings.IsNullOrEmpty(reference);
 
         bool isKey = Strings.xj(row.wf("IsKey"), false);
         bool isReadOnly = Strings.xj(row.wf("IsReadOnly"), false);
@@ -758,7 +758,7 @@ namespace FacebookConnector {
         string tableName;
         if (multipleSchemas || multipleCatalogs) {
           tableName = row.wf("TableName");
-          if (Strings.vN(tableName)) {
+          if (Strings.IsNullOrEmpty(tableName)) {
             tableName = Table;
           }
         }
@@ -773,7 +773,7 @@ namespace FacebookConnector {
           string normalized = row.wf("Normalized");
           // With Normalizeschema on, a column whose Normalized value is present and not true is
           // treated as hidden.
-          if (!(Strings.vN(normalized) || Strings.xj(normalized, true))) {
+          if (!(Strings.IsNullOrEmpty(normalized) || Strings.xj(normalized, true))) {
             isHidden = true;
           }
         }
@@ -933,7 +933,7 @@ namespace FacebookConnector {
             string type = row.wf("TableType");
             // With a type filter, rows without a TableType are dropped.
             if (tableTypes != null) {
-              if (Strings.vN(type) || !Strings.xf(tableTypes, type))
+              if (Strings.IsNullOrEmpty(type) || !Strings.xf(tableTypes, type))
                 continue;
             }
             string catalogName = row.wf("BaseCatalogName");
@@ -1320,13 +1320,13 @@ namespace FacebookConnector {
       input.O(FileName, Strings.k(Connection.aM(), schemaFile));
       if (Connection.sl(DbOptions.SupportsMultipleSchemas)) {
         // A blank schema or catalog falls back to the connection property of the same name.
-        if(Strings.vN(Schema)) {
+        if(Strings.IsNullOrEmpty(Schema)) {
           Schema = Connection.GetConnectionProperty("schema");
         }
         input.O("SchemaName", Schema);
       }
       if (Connection.sl(DbOptions.SupportsMultipleCatalogs)) {
-        if(Strings.vN(Catalog)) {
+        if(Strings.IsNullOrEmpty(Catalog)) {
           Catalog = Connection.GetConnectionProperty("catalog");
         }
         input.O("CatalogName", Catalog);

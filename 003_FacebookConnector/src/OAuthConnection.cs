@@ -339,7 +339,7 @@ namespace FacebookConnector {
 			settingsLocation = this.GetSettingsLocation();
 			if (this.IsMemoryLocation(settingsLocation)) {
 				string e = OAuthConnection.MemorySettings.H(settingsLocation);
-				if (!(Strings.vN(e))) {
+				if (!(Strings.IsNullOrEmpty(e))) {
 					CountingMap<string, string> o = ParseSettings(e);
 					KeyCursor p = o.M();
 					while (p.wD()) {
@@ -359,7 +359,7 @@ namespace FacebookConnector {
 						try {
 							ab = new StreamReader(s);
 							string ac = ab.ReadLine();
-							if (!Strings.vN(ac)) {
+							if (!Strings.IsNullOrEmpty(ac)) {
 								if (ac.StartsWith("encrypted:AES256:")) {
 									z = this.CreateEncryption("AES256");
 									c[0] = "AES256";
@@ -435,7 +435,7 @@ namespace FacebookConnector {
 		}
 
 		private void SaveSettings() {
-			if (Strings.vN(this.settingsLocation))
+			if (Strings.IsNullOrEmpty(this.settingsLocation))
 				return;
 			if (this.IsMemoryLocation(this.settingsLocation)) {
 				OAuthConnection.MemorySettings.k(this.settingsLocation, this.SerializeSettings());
@@ -487,7 +487,7 @@ namespace FacebookConnector {
 		}
 
 		public static bool IsPlainSettings(string c) {
-			if (Strings.vN(c))
+			if (Strings.IsNullOrEmpty(c))
 				return true;
 			bool e = false;
 			for (int o = 0; o < c.Length; o++) {
@@ -509,7 +509,7 @@ namespace FacebookConnector {
 			KeyCursor o = PersistedSettings.M();
 			while (o.wD()) {
 				string p = (string)o.wf();
-				if (!(Strings.vN(this.GetProperty(p)))) {
+				if (!(Strings.IsNullOrEmpty(this.GetProperty(p)))) {
 					c.Be(p).Be("=").Be(this.GetProperty(p)).Be(e);
 				}
 			}
@@ -537,7 +537,7 @@ namespace FacebookConnector {
 						return;
 					string p = this.GetProperty("oauthclientid");
 					string r = this.GetProperty("oauthclientsecret");
-					bool s = !(Strings.vN(this.GetProperty("")));
+					bool s = !(Strings.IsNullOrEmpty(this.GetProperty("")));
 					bool t = this.GetProperty("oauthgranttype") != null && GetProperty("oauthgranttype").Equals("PASSWORD");
 					bool z = this.Connection.sl(EvdeFen.Sql.DbOptions.HasEmbeddedOAuthToken);
 
@@ -620,7 +620,7 @@ namespace FacebookConnector {
 			if ((c == TokenState.NoToken || c == TokenState.NoExpiry) && r.Length > 0) {
 				this.TryRefreshToken(p);
 			}
-			else if ((c == TokenState.NoToken && p == 1) || (p == 2 && !Strings.vN(this.GetProperty("OAuthVerifier")))) {
+			else if ((c == TokenState.NoToken && p == 1) || (p == 2 && !Strings.IsNullOrEmpty(this.GetProperty("OAuthVerifier")))) {
 				this.RequestNewToken(e || o);
 			}
 			else if ((c == TokenState.Expired || c == TokenState.ExpiringSoon)) {
@@ -685,7 +685,7 @@ namespace FacebookConnector {
 
 		private int GetInitiateOAuthMode() {
 			string c = this.GetProperty("initiateoauth");
-			if (Strings.vN(c) || StringHelper.C(c, "OFF"))
+			if (Strings.IsNullOrEmpty(c) || StringHelper.C(c, "OFF"))
 				return 0;
 			if (StringHelper.C(c, "GETANDREFRESH"))
 				return 1;
@@ -709,14 +709,14 @@ namespace FacebookConnector {
 
 		private bool HasXAuthProperties() {
 			string c = this.Connection.sM(EvdeFen.Sql.DbOptions.XAuthProperties);
-			if (!(Strings.vN(c)))
+			if (!(Strings.IsNullOrEmpty(c)))
 				return true;
 			return false;
 		}
 
 		private bool HasXAuthValues() {
 			string c = this.Connection.sM(EvdeFen.Sql.DbOptions.XAuthProperties);
-			if (!(Strings.vN(c))) {
+			if (!(Strings.IsNullOrEmpty(c))) {
 				string[] r = Strings.DN(c, true, ',');
 				for (int s = 0; s < r.Length; s++) {
 					string e = r[s];
@@ -745,7 +745,7 @@ namespace FacebookConnector {
 			this.Connection.SetConnectionProperty("_persist_token_timestamp", string.Concat(Clock.CurrentMillis()));
 			switch (c) {
 				case 1:
-					if (!(Strings.vN(this.GetVerifier())))
+					if (!(Strings.IsNullOrEmpty(this.GetVerifier())))
 					{
 						e.O("authmode", "WEB");
 						e.O("Verifier", this.GetVerifier());
@@ -771,7 +771,7 @@ namespace FacebookConnector {
 				string o = (string)e.wf();
 				string p = PersistedSettings.H(o);
 				string r = c.wf(p);
-				if (!(Strings.vN(r))) {
+				if (!(Strings.IsNullOrEmpty(r))) {
 					this.Connection.E(o, r);
 					this.Connection.E(p, r);
 				}
@@ -802,19 +802,19 @@ namespace FacebookConnector {
 		}
 
 		private bool IsMemoryLocation(string c) {
-			bool e = !Strings.vN(c) && c.ToLower().StartsWith("memory://");
+			bool e = !Strings.IsNullOrEmpty(c) && c.ToLower().StartsWith("memory://");
 			return e;
 		}
 
 		private bool NeedsReencryption(string[] c) {
-			if (!Strings.xh("AES256PKNEW", c[0]) && !Strings.vN(this.GetProperty("OAuthEncryptKey")))
+			if (!Strings.xh("AES256PKNEW", c[0]) && !Strings.IsNullOrEmpty(this.GetProperty("OAuthEncryptKey")))
 				return true;
 			return false;
 		}
 
 		private EncryptionProvider CreateEncryption(string c) {
 			string e = this.GetProperty("OAuthEncryptKey");
-			if (!(Strings.vN(e)))
+			if (!(Strings.IsNullOrEmpty(e)))
 				return EncryptionProvider.C(c, e);
 			return null;
 		}

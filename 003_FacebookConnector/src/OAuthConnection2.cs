@@ -340,7 +340,7 @@ namespace FacebookConnector {
 			credentialsFilePath=GetCredentialsFileLocation();
 			if ( IsMemoryLocation(credentialsFilePath)) {
 				string f=settingsCache.H(credentialsFilePath); // Look in-memory cache for a OAuthSettingsFile
-				if(!Strings.vN(f)) {
+				if(!Strings.IsNullOrEmpty(f)) {
 					SqlParserCache<string, string> h = ParseKeyValueLines(f);
 					KeyCursor i = h.M();
 					while(i.wD()) {
@@ -360,7 +360,7 @@ namespace FacebookConnector {
 						try {
 							d = new System.IO.StreamReader(l);
 							string s=d.ReadLine();
-							if(!Strings.vN(s)) {
+							if(!Strings.IsNullOrEmpty(s)) {
 								// Only the first line decides the scheme. If CreateEncryption
 								// returns null, w stays null and the text is read as plain
 								// key=value lines.
@@ -437,7 +437,7 @@ namespace FacebookConnector {
 		} // LoadCredentials
 
 		private void SaveCredentials() {
-			if(Strings.vN(credentialsFilePath))
+			if(Strings.IsNullOrEmpty(credentialsFilePath))
 				return;
 			if(IsMemoryLocation(credentialsFilePath)) {
 				settingsCache.k(credentialsFilePath, SerializeCredentials());
@@ -499,7 +499,7 @@ namespace FacebookConnector {
 		/// text always passes. Example: "x=1" passes; "é9Q" is rejected.
 		/// </summary>
 		public static bool IsPersistedText( string s) { // Try to determine if it's bad encryption
-			if(Strings.vN(s))
+			if(Strings.IsNullOrEmpty(s))
 				return true;
 			bool d=false;
 			for(int n=0; n<s.Length; n++) {
@@ -521,7 +521,7 @@ namespace FacebookConnector {
 			while(i.wD()) {
 				var c=(string)i.wf();
 				// Each line ends in NewLine so ParseKeyValueLines reads it back.
-				if(!Strings.vN(this.GetProperty( c)))
+				if(!Strings.IsNullOrEmpty(this.GetProperty( c)))
 					p.Append( c).Append( "=").Append( this.GetProperty( c)).Append( n);
 			}
 			return p.ToString();
@@ -685,7 +685,7 @@ namespace FacebookConnector {
 				string o=(string)f.wf() ;
 				string i=persistedKeyMap.H(o) ;
 				string v = h.wf(i) ;
-				if(!Strings.vN(v)) {
+				if(!Strings.IsNullOrEmpty(v)) {
 					this.Connection.E(o, v) ;
 					if(!"credentialstoken".Equals(i)) {
 						this.Connection.E(i, v);
@@ -737,13 +737,13 @@ namespace FacebookConnector {
 		} // GetTokenStatus
 
 		private bool IsMemoryLocation(string s) {
-			var r=!Strings.vN(s) && (s.ToLower()).StartsWith("memory://");
+			var r=!Strings.IsNullOrEmpty(s) && (s.ToLower()).StartsWith("memory://");
 			return r;
 		} // IsMemoryLocation
 
 		private EncryptionProvider CreateEncryption(string s) {
 			var k=this.GetProperty("OAuthEncryptKey");
-			if( !Strings.vN(k)) {
+			if( !Strings.IsNullOrEmpty(k)) {
 				EncryptionProvider n = EncryptionProvider.C( s, k);
 				if ( n!=null) {
 					return n;

@@ -36,7 +36,7 @@ namespace FacebookConnector {
     public string GetRequiredInput(string b, IRequestContext c) {
       string ret;
 
-      if( Strings.vN( c.wn( b ) ) ) {
+      if( Strings.IsNullOrEmpty( c.wn( b ) ) ) {
         throw MessageLocalizer.CreateException( "CoreException","The input {0} is required for this operation.", b);
         
 
@@ -65,7 +65,7 @@ namespace FacebookConnector {
   		}
   		
   		String fields = GetFieldsParameter(c);
-  		if (!Strings.vN(fields)) {
+  		if (!Strings.IsNullOrEmpty(fields)) {
   			urlGenerated = urlGenerated + "fields=" + fields;
   		}
   		return urlGenerated;
@@ -79,7 +79,7 @@ namespace FacebookConnector {
   	
 		public void ExecuteRead (IRequestContext b, string c) {
   		String versionUrl = b.wn("URL");
-  		if (Strings.vN(versionUrl)){
+  		if (Strings.IsNullOrEmpty(versionUrl)){
   			if ( c.Equals("GET")){
   				versionUrl = BuildUrl(b,GetRequiredInput("ID", b));
   			}else { 
@@ -88,10 +88,10 @@ namespace FacebookConnector {
   		}
 	    String token = b.wn("AccessToken");
 	    String secret = b.wn("client_secret");
-	    if ( !( versionUrl.IndexOf("access_token=") >= 0) && !Strings.vN(token)) {
+	    if ( !( versionUrl.IndexOf("access_token=") >= 0) && !Strings.IsNullOrEmpty(token)) {
 	      versionUrl = versionUrl + (versionUrl.IndexOf('?') == -1 ? "?" : "&") + "access_token=" + Strings.vR(token);
 	    }
-	    if ( !Strings.vN( token ) && !Strings.vN( secret ) && Strings.xj( b.wn("UseAppsecretProof"), true ) ) {
+	    if ( !Strings.IsNullOrEmpty( token ) && !Strings.IsNullOrEmpty( secret ) && Strings.xj( b.wn("UseAppsecretProof"), true ) ) {
 	      try {
 	        string proof = Strings.wy(global::CryptoHelper.b(CryptoHelper.ComputeHmacSha256(Strings.LA(token),Strings.LA(secret)),8));
 	        versionUrl = versionUrl + (versionUrl.IndexOf('?') == -1 ? "?" : "&") + "appsecret_proof=" + Strings.vR(proof);
@@ -106,7 +106,7 @@ namespace FacebookConnector {
   	
   	private string GetFieldsParameter (IRequestContext b) {
       string fields = "";
-      if (!Strings.vN(b.wn("Fields"))) {
+      if (!Strings.IsNullOrEmpty(b.wn("Fields"))) {
         fields = Strings.vR(b.wn("Fields"));
       }
       return fields;
@@ -149,7 +149,7 @@ namespace FacebookConnector {
       //Real connection with new request //////////////////////
       HttpRequestWrapper req = new HttpRequestWrapper(reqbuilder);
       String method = "GET";
-      if (!Strings.vN(b.wn("Method"))) {
+      if (!Strings.IsNullOrEmpty(b.wn("Method"))) {
          method = b.wn("Method");
       }
 
@@ -163,7 +163,7 @@ namespace FacebookConnector {
       else if (req.s().Contains("x-ad-account-usage")) {
         throttleHeader = "x-ad-account-usage";
       }
-      if (!Strings.vN(throttleHeader)) {
+      if (!Strings.IsNullOrEmpty(throttleHeader)) {
         string headerValue = (string)req.s().M(throttleHeader);
         if (headerValue != null) {
           int appIndexLoc = headerValue.IndexOf("\"app_id_util_pct\": ");
@@ -188,7 +188,7 @@ namespace FacebookConnector {
 		    nameMappings.O("/json/data/paging/next","Nextpage");
             nameMappings.O("/json/paging/next","Nextpage");
       data.b(GraphApiClient.A);
-      if ( !Strings.vN(b.wn("AggregateFormat"))){
+      if ( !Strings.IsNullOrEmpty(b.wn("AggregateFormat"))){
       	data.I (b.wn("AggregateFormat"));
       }
       
@@ -221,7 +221,7 @@ namespace FacebookConnector {
     }
     
     public void CollectOutput(IRequestContext b){
-    	if ( !Strings.vN(throttleHeader) ){
+    	if ( !Strings.IsNullOrEmpty(throttleHeader) ){
 			b.eB(throttleHeader,throttleValue);
 		}
 		b.iU();
@@ -242,10 +242,10 @@ namespace FacebookConnector {
       String token = b.wn("AccessToken");
       String secret = b.wn("client_secret");
       
-      if ( !( url.IndexOf("access_token=") >= 0) && !Strings.vN(token)) {
+      if ( !( url.IndexOf("access_token=") >= 0) && !Strings.IsNullOrEmpty(token)) {
         url = url + "?access_token=" + Strings.vR(token);
       }
-      if ( !Strings.vN(token) && !Strings.vN( secret ) && Strings.xj( b.wn("UseAppsecretProof"), true ) ) {
+      if ( !Strings.IsNullOrEmpty(token) && !Strings.IsNullOrEmpty( secret ) && Strings.xj( b.wn("UseAppsecretProof"), true ) ) {
         try {
           String proof = Strings.wy(global::CryptoHelper.b(CryptoHelper.ComputeHmacSha256(Strings.LA(token),Strings.LA(secret)),8));
           url = url + "&appsecret_proof=" + Strings.vR(proof);
@@ -299,12 +299,12 @@ namespace FacebookConnector {
       
       String url = String.Format(@"https://graph.facebook.com/v{0}/",b.wn("Version")) + Strings.vR(b.wn("Target"))+"/likes";
       //Add in the token
-      if ( !( url.IndexOf("access_token=") >= 0) && !Strings.vN(token)) {
+      if ( !( url.IndexOf("access_token=") >= 0) && !Strings.IsNullOrEmpty(token)) {
         url = url + "?access_token=" + Strings.vR(token);
       }
       HttpRequestWrapper req = null;
       
-      if ( !Strings.vN(token) && !Strings.vN( secret ) && Strings.xj( b.wn("UseAppsecretProof"), true ) ) {
+      if ( !Strings.IsNullOrEmpty(token) && !Strings.IsNullOrEmpty( secret ) && Strings.xj( b.wn("UseAppsecretProof"), true ) ) {
         try {
           String proof = Strings.wy(global::CryptoHelper.b(CryptoHelper.ComputeHmacSha256(Strings.LA(token),Strings.LA(secret)),8));
           url = url + "&appsecret_proof=" + Strings.vR(proof);
@@ -372,10 +372,10 @@ namespace FacebookConnector {
     	requestContext = b;
 		  String token = b.wn("AccessToken");
 		  String secret = b.wn("client_secret");
-	      if(!(c.IndexOf("access_token=") >= 0) && !Strings.vN(token)){
+	      if(!(c.IndexOf("access_token=") >= 0) && !Strings.IsNullOrEmpty(token)){
 	        c = c + "&access_token=" + Strings.vR(token);
 	      }
-	      if ( !Strings.vN(token) && !Strings.vN( secret ) && Strings.xj( b.wn("UseAppsecretProof") , true ) ) {
+	      if ( !Strings.IsNullOrEmpty(token) && !Strings.IsNullOrEmpty( secret ) && Strings.xj( b.wn("UseAppsecretProof") , true ) ) {
 	        try {
 	          String proof = Strings.wy(global::CryptoHelper.b(CryptoHelper.ComputeHmacSha256(Strings.LA(token),Strings.LA(secret)),8));
 	          c = c + "&appsecret_proof=" + Strings.vR(proof);
@@ -385,7 +385,7 @@ namespace FacebookConnector {
 	      }
 	      HttpRequest reqbuilder = new HttpRequest(b.iK());
 	      reqbuilder.Pd(true);
-	      if ( !Strings.vN(contentType)) {
+	      if ( !Strings.IsNullOrEmpty(contentType)) {
 	      	reqbuilder.Pn(contentType);
 	      } else {
 	      	reqbuilder.Pn("application/x-www-form-urlencoded");
@@ -414,7 +414,7 @@ namespace FacebookConnector {
 		    NameValueTable errorMappings = new NameValueTable();
 	      	errorMappings.O("/json/error/message","errormessage");
 	      	data.b(GraphApiClient.A);
-	      	if ( !Strings.vN(b.wn("AggregateFormat"))){
+	      	if ( !Strings.IsNullOrEmpty(b.wn("AggregateFormat"))){
 	      		data.I (b.wn("AggregateFormat"));
 	      	}
 	      

@@ -20,7 +20,7 @@ namespace FacebookConnector {
     }
     
     public void TestConnection (IRequestContext b,IParameterBag c){
-			bool i = Strings.vN(c.wf("AccessToken"));
+			bool i = Strings.IsNullOrEmpty(c.wf("AccessToken"));
 			if ( !i ){
 				
 				try {
@@ -91,11 +91,11 @@ namespace FacebookConnector {
 			var fileSource = b.wn("FileSource");
 			var url = b.wn("URL");
 	
-			if ( Strings.vN(url) && Strings.vN(fileSource) ){
+			if ( Strings.IsNullOrEmpty(url) && Strings.IsNullOrEmpty(fileSource) ){
 				throw MessageLocalizer.CreateException("","Either the URL or the Filesource needs to be specified to upload {0}.","photos");
 			}
 			
-			if(Strings.vN(url)){
+			if(Strings.IsNullOrEmpty(url)){
 				RequestParams.hQ("Source",fileSource);
 				RequestParams.hQ("OverrideContentType","");
 			}else{
@@ -125,11 +125,11 @@ namespace FacebookConnector {
 			var fileSource = b.wn("FileSource");
 			var url = b.wn("URL");
 	
-			if ( Strings.vN(url) && Strings.vN(fileSource) ){
+			if ( Strings.IsNullOrEmpty(url) && Strings.IsNullOrEmpty(fileSource) ){
 				throw MessageLocalizer.CreateException("","Either the URL or the Filesource needs to be specified to upload {0}.","videos");
 			}
 			
-			if(Strings.vN(url)){
+			if(Strings.IsNullOrEmpty(url)){
 				RequestParams.hQ("Source",fileSource);
 				RequestParams.hQ("OverrideContentType","");
 			}else{

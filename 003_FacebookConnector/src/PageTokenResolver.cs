@@ -15,7 +15,7 @@ namespace FacebookConnector
         IParameterBag hqR = hcb.iR("_connection");
         // A token that is already persisted is reused only while AccessTokenHelper.P returns "new"
         // for the connection; in every other case the pages are fetched again.
-        bool flag = Strings.vN(hqR.wf("_persist_page_access_token")) || !AccessTokenHelper.P((EvdeFen.Sql.IDataConnection)fvVar).Equals("new");
+        bool flag = Strings.IsNullOrEmpty(hqR.wf("_persist_page_access_token")) || !AccessTokenHelper.P((EvdeFen.Sql.IDataConnection)fvVar).Equals("new");
         string str5;
         if (!flag) {
             str5 = hqR.wf("_persist_page_access_token");
@@ -38,7 +38,7 @@ namespace FacebookConnector
                 {
                     IParameterBag hqR2 = apiHfRList[num];
                     string str7 = hqR2.wf("name");
-                    flag = Strings.vN(str7);
+                    flag = Strings.IsNullOrEmpty(str7);
                     if (!flag) {
                         str7 = str7.ToLower();
                     }
@@ -58,7 +58,7 @@ namespace FacebookConnector
                         hqR.hQ("_persist_page_access_token_expires", num2 + "");
                         hqR.hQ("_persist_page_access_token", str2);
                     }
-                    flag = Strings.vN(hqR2.wf("Nextpage"));
+                    flag = Strings.IsNullOrEmpty(hqR2.wf("Nextpage"));
                     if (!flag) {
                         str6 = hqR2.wf("Nextpage");
                     }
@@ -66,7 +66,7 @@ namespace FacebookConnector
                 }
                 // Keeps following "Nextpage" links only while no token has been found, so a match
                 // on an earlier page stops the paging.
-                flag = !str6.Equals("") && Strings.vN(str2);
+                flag = !str6.Equals("") && Strings.IsNullOrEmpty(str2);
                 if (!flag)
                 {
                     flag2 = false;
@@ -76,7 +76,7 @@ namespace FacebookConnector
                     apiHfRList = ((CommandRunner)context).eK(new RelationSearch(), parameters);
                 }
             }
-            flag = !Strings.vN(str2);
+            flag = !Strings.IsNullOrEmpty(str2);
             // No page matched on any fetched page, so the caller's parameters are not restored
             // before the throw.
             if (!flag) {

@@ -323,7 +323,7 @@ namespace FacebookConnector
 
                     name = Connection.GetSchemaName();
 
-                    if ( Strings.vN(name) ) {
+                    if ( Strings.IsNullOrEmpty(name) ) {
 
                         name = "Facebook";
                     }
@@ -493,7 +493,7 @@ namespace FacebookConnector
                 // The response fields are consulted only when a schema mode is set or the schema
                 // is dynamic. A dynamic schema forces FullSchema, and missing fields reset the
                 // mode to the derived-columns path.
-                if( !( Strings.vN(includeSchema) && !hasDynamicSchema) ) {
+                if( !( Strings.IsNullOrEmpty(includeSchema) && !hasDynamicSchema) ) {
 		            if (fields != null) {
 
 			            if(hasDynamicSchema) {
@@ -508,7 +508,7 @@ namespace FacebookConnector
 
                 EvdeFen.Sql.SqlParser resultParser;
 
-                if( Strings.vN(includeSchema)) {
+                if( Strings.IsNullOrEmpty(includeSchema)) {
                     SqlParserCache<string, ColumnMetadata> columnMap;
 
 		            if (usesResponseColumns) {
@@ -542,7 +542,7 @@ namespace FacebookConnector
 
 				            if( rows.H() > 0) {
 					            String deleteBy = rows.RK(0).wf("DELETEBY");
-					            if(!Strings.vN(deleteBy)) {
+					            if(!Strings.IsNullOrEmpty(deleteBy)) {
 
                                     string[] columnNames = Strings.DN(deleteBy, true, ',');
 
@@ -686,7 +686,7 @@ namespace FacebookConnector
                 // removed so that it does not appear among the results, and an unparsable value
                 // gives -1.
                 String affectedRows = rows.RK(0).wf("@affectedrows");
-                if ( !Strings.vN(affectedRows) ) {
+                if ( !Strings.IsNullOrEmpty(affectedRows) ) {
                     affected = Strings.xY(affectedRows, -1);
                     rows.RemoveAt(0);
                 }
@@ -721,7 +721,7 @@ namespace FacebookConnector
 
     				if( rows.H() > 0) {
     					String deleteBy = rows.RK(0).wf("DELETEBY");
-    					if(!Strings.vN(deleteBy)) {
+    					if(!Strings.IsNullOrEmpty(deleteBy)) {
 
                             string[] columnNames = Strings.DN(deleteBy, true, ',');
 
@@ -995,7 +995,7 @@ namespace FacebookConnector
                 combined = path + relativePath;
             }
             else
-            if ( !Strings.vN(path) ) {
+            if ( !Strings.IsNullOrEmpty(path) ) {
                 combined = path + "/" + relativePath;
             }
             else {
@@ -1010,7 +1010,7 @@ namespace FacebookConnector
 
 
             // An empty name or value is ignored, so an existing pair is never cleared.
-            if (Strings.vN(name) || Strings.vN(value)) {
+            if (Strings.IsNullOrEmpty(name) || Strings.IsNullOrEmpty(value)) {
                 return;
             }
 

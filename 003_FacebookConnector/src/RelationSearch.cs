@@ -32,7 +32,7 @@ namespace FacebookConnector
             } else {
                 // ItemXPath is only used for relation types that have no fixed root. When it is
                 // empty, the root falls back to /json/data.
-                bool noItemXPath = Strings.vN(context.wn("ItemXPath"));
+                bool noItemXPath = Strings.IsNullOrEmpty(context.wn("ItemXPath"));
                 if (!noItemXPath) {
                     SetJsonRoot(context.wn("ItemXPath"));
                 } else {
@@ -64,11 +64,11 @@ namespace FacebookConnector
                 }
             }
             string url = context.wn("URL");
-            bool hasUrl = !Strings.vN(url);
+            bool hasUrl = !Strings.IsNullOrEmpty(url);
             // A caller-supplied URL, such as a next-page link, is used as it is. Target, Limit,
             // the dates and the other inputs are skipped for it.
             if (!hasUrl) {
-                bool noTarget = Strings.vN(context.wn("Target"));
+                bool noTarget = Strings.IsNullOrEmpty(context.wn("Target"));
                 if (!noTarget) {
                     url = string.Format("https://graph.facebook.com/v{0}/", (object)context.wn("Version")) + context.wn("Target") + "/";
                 } else {
@@ -80,14 +80,14 @@ namespace FacebookConnector
             string clientSecret = context.wn("client_secret");
             // The token is not appended when the URL already carries one, which happens with
             // paging URLs returned by the API. This keeps the parameter from appearing twice.
-            bool skipToken = url.IndexOf("access_token=") >= 0 || Strings.vN(accessToken);
+            bool skipToken = url.IndexOf("access_token=") >= 0 || Strings.IsNullOrEmpty(accessToken);
             if (!skipToken) {
                 url = url + "&access_token=" + Strings.vR(accessToken);
             }
             // The proof needs both the token and the client secret, and UseAppsecretProof must be
             // true. The second argument to Strings.xj looks like a default applied when the
             // setting is absent.
-            bool skipProof = Strings.vN(accessToken) || Strings.vN(clientSecret) || !Strings.xj(context.wn("UseAppsecretProof"), true);
+            bool skipProof = Strings.IsNullOrEmpty(accessToken) || Strings.IsNullOrEmpty(clientSecret) || !Strings.xj(context.wn("UseAppsecretProof"), true);
             if (!skipProof) {
                 {
                     try {
@@ -119,7 +119,7 @@ namespace FacebookConnector
             }
             url = url + relationType + "?";
             int limit = 50;
-            bool noLimit = Strings.vN(context.wn("Limit"));
+            bool noLimit = Strings.IsNullOrEmpty(context.wn("Limit"));
             if (!noLimit) {
                 {
                     try {
@@ -138,11 +138,11 @@ namespace FacebookConnector
             } else {
                 url = url + "&limit=50";
             }
-            bool noFrom = Strings.vN(context.wn("Fromdatetime"));
+            bool noFrom = Strings.IsNullOrEmpty(context.wn("Fromdatetime"));
             if (!noFrom) {
                 url = url + "&since=" + NormalizeId(context.wn("Fromdatetime"));
             }
-            bool noTo = Strings.vN(context.wn("ToDateTime"));
+            bool noTo = Strings.IsNullOrEmpty(context.wn("ToDateTime"));
             if (!noTo) {
                 // On video_insights URLs the end date is sent as "from" rather than "until". Since
                 // this is a substring test, it also matches when video_insights appears anywhere
@@ -154,23 +154,23 @@ namespace FacebookConnector
                     url = url + "&from=" + NormalizeId(context.wn("ToDateTime"));
                 }
             }
-            bool noUpdatedSince = Strings.vN(context.wn("UpdatedSince"));
+            bool noUpdatedSince = Strings.IsNullOrEmpty(context.wn("UpdatedSince"));
             if (!noUpdatedSince) {
                 url = url + "&updated_since=" + NormalizeId(context.wn("UpdatedSince"));
             }
-            bool noOffset = Strings.vN(context.wn("Offset"));
+            bool noOffset = Strings.IsNullOrEmpty(context.wn("Offset"));
             if (!noOffset) {
                 url = url + "&offset=" + NormalizeId(context.wn("Offset"));
             }
-            bool noFields = Strings.vN(context.wn("Fields"));
+            bool noFields = Strings.IsNullOrEmpty(context.wn("Fields"));
             if (!noFields) {
                 url = url + "&fields=" + Strings.vR(context.wn("Fields"));
             }
-            bool noSummary = Strings.vN(context.wn("Summary"));
+            bool noSummary = Strings.IsNullOrEmpty(context.wn("Summary"));
             if (!noSummary) {
                 url = url + "&summary=" + Strings.vR(context.wn("Summary"));
             }
-            bool noExtraParameters = Strings.vN(context.wn("ExtraUrlParameters"));
+            bool noExtraParameters = Strings.IsNullOrEmpty(context.wn("ExtraUrlParameters"));
             if (!noExtraParameters) {
                 // A leading "&" is added when it is missing. A value of "a=1" and a value of
                 // "&a=1" give the same URL.

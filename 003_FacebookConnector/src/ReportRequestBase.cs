@@ -68,7 +68,7 @@ namespace FacebookConnector
 
 		public static String EnsureTrailingSlash(String url)
 		{
-			if (!Strings.vN(url))
+			if (!Strings.IsNullOrEmpty(url))
 			{
 				int slashCount = 0;
 				char[] chars = url.ToCharArray();
@@ -119,7 +119,7 @@ namespace FacebookConnector
 			{
 				IResultRow row = (IResultRow)Rows.O(0);
 				String usage = row.k(header);
-				if (!Strings.vN(usage))
+				if (!Strings.IsNullOrEmpty(usage))
 				{
 					state.PercentUsed = Strings.c(usage, 0d, Strings.aqc) * 100d;
 				}
@@ -194,7 +194,7 @@ namespace FacebookConnector
 						if ((Strings.xh(columnName, "Link") && Query.GetStatementType() == StatementType.INSERT && Strings.xj(Connection.GetConnectionProperty("UploadLinkedMedia"), false)) && !mediaAttached)
 						{
 							String mediaId = UploadMedia(RequestParams.wf(columnName));
-							if (!Strings.vN(mediaId))
+							if (!Strings.IsNullOrEmpty(mediaId))
 							{
 								if (Strings.xh(mediaId, "video"))
 								{
@@ -206,7 +206,7 @@ namespace FacebookConnector
 									fieldName = "attached_media";
 									fieldValue = "[{\"media_fbid\":\"" + mediaId + "\"}]";
 									mediaAttached = true;
-									if (Strings.vN(RequestParams.wf("Target")))
+									if (Strings.IsNullOrEmpty(RequestParams.wf("Target")))
 									{
 										RequestParams.hQ("Target", "me");
 									}
@@ -275,7 +275,7 @@ namespace FacebookConnector
 		protected internal virtual void ProcessRows(CountingMap<string, string> filterOptions, FacebookFilterBuilder filterBuilder, bool reportAffectedRows)
 		{
 			int rowCount = 0;
-			if ((!Strings.vN(Context.wn("rows@next"))) && Context.wn("rows@next").IndexOf("|") > 0)
+			if ((!Strings.IsNullOrEmpty(Context.wn("rows@next"))) && Context.wn("rows@next").IndexOf("|") > 0)
 			{
 				rowCount = Int32.Parse(Strings.Lp(Context.wn("rows@next"), "|")[1]);
 			}
@@ -284,22 +284,22 @@ namespace FacebookConnector
 			String fromText = Context.wn("fromdatetime") == null ? RequestParams.wf("fromdatetime") : Context.wn("fromdatetime");
 			String toText = Context.wn("todatetime") == null ? RequestParams.wf("todatetime") : Context.wn("todatetime");
 			ProviderDateTime fromDate = null, toDate = null;
-			if (!Strings.vN(Target))
+			if (!Strings.IsNullOrEmpty(Target))
 			{
 				Options.k("target", Target);
 			}
 
-			if (!Strings.vN(SearchTerms))
+			if (!Strings.IsNullOrEmpty(SearchTerms))
 			{
 				Options.k("searchterms", SearchTerms);
 			}
 
-			if (!Strings.vN(fromText))
+			if (!Strings.IsNullOrEmpty(fromText))
 			{
 				fromDate = dateParser.l(fromText, false, true);
 			}
 
-			if (!Strings.vN(toText))
+			if (!Strings.IsNullOrEmpty(toText))
 			{
 				toDate = dateParser.l(toText, false, true);
 			}
@@ -330,7 +330,7 @@ namespace FacebookConnector
 				for (int columnIndex = 0; columnIndex < Columns.x(); columnIndex++)
 				{
 					String internalName = Columns.mR(columnIndex, "other:internalcolumnname");
-					if (!Strings.vN(internalName))
+					if (!Strings.IsNullOrEmpty(internalName))
 					{
 						if ((internalName.IndexOf("col.") > -1))
 						{
@@ -349,7 +349,7 @@ namespace FacebookConnector
 								foreach (string value in values)
 								{
 									string candidate = prefix + ToColumnKey(value) + suffix;
-									if (!Strings.vN(row.k(candidate)))
+									if (!Strings.IsNullOrEmpty(row.k(candidate)))
 									{
 										internalName = candidate;
 										row.hm(filterName, value);
@@ -371,7 +371,7 @@ namespace FacebookConnector
 						}
 
 						String cellValue = row.k(internalName);
-						if ((Columns.z(columnIndex) == 6 || Columns.z(columnIndex) == 5) && (!Strings.vN(cellValue)) && Strings.vG(cellValue))
+						if ((Columns.z(columnIndex) == 6 || Columns.z(columnIndex) == 5) && (!Strings.IsNullOrEmpty(cellValue)) && Strings.vG(cellValue))
 						{
 							ProviderDateTime timestamp = ProviderDateTime.H(Strings.xY(cellValue, 0), true);
 							cellValue = timestamp.V() + " " + timestamp.H();
@@ -399,7 +399,7 @@ namespace FacebookConnector
 				IResultRow outputRow = ((IResultRowSource)Context.iL()).F();
 				outputRow.H(row.S());
 				rowCount++;
-				if (!Strings.vN(outputRow.P("Nextpage", 1)))
+				if (!Strings.IsNullOrEmpty(outputRow.P("Nextpage", 1)))
 				{
 					bool hasMore = true;
 					if (!(RowLimit <= 0 || RowLimit - rowCount > 0))
@@ -435,7 +435,7 @@ namespace FacebookConnector
 			for (int index = 0; index < TargetParameterNames.Length; index++)
 			{
 				String name = TargetParameterNames[index];
-				if (!Strings.vN(context.wn(name)))
+				if (!Strings.IsNullOrEmpty(context.wn(name)))
 				{
 					requestParams.hQ(name, context.wn(name));
 					resumeParams.hQ(name, context.wn(name));
@@ -455,7 +455,7 @@ namespace FacebookConnector
                 Target = target;
                 RequestParams.hQ("target", target);
                 RequestParams.wK("URL");
-                if (!Strings.vN(url))
+                if (!Strings.IsNullOrEmpty(url))
                 {
                     RequestParams.hQ("URL", url);
                 }
@@ -483,7 +483,7 @@ namespace FacebookConnector
                     }
 
                     nextPage = ((IResultRow)Rows.O(Rows.d() - 1)).P("Nextpage", 1);
-                    if ((paging) && (!Strings.vN(nextPage)) && !(url != null && url.Equals(nextPage)))
+                    if ((paging) && (!Strings.IsNullOrEmpty(nextPage)) && !(url != null && url.Equals(nextPage)))
                     {
                         hasNextPage = true;
                     }
@@ -498,7 +498,7 @@ namespace FacebookConnector
                     hasNextPage = false;
                 }
 
-                if (Strings.vN(nextPage) || !paging)
+                if (Strings.IsNullOrEmpty(nextPage) || !paging)
                 {
                     targets.RemoveAt(0);
                 }
@@ -570,12 +570,12 @@ namespace FacebookConnector
 					Rows.Clear();
 					RunRequest(ActiveRequest, RequestParams, sink);
 					row = (IResultRow)Rows.O(0);
-					if (!Strings.vN(row.k("async_percent_completion")))
+					if (!Strings.IsNullOrEmpty(row.k("async_percent_completion")))
 					{
 						percent = Strings.vm(row.k("async_percent_completion"));
 					}
 
-					if (!Strings.vN(row.k("async_status")))
+					if (!Strings.IsNullOrEmpty(row.k("async_status")))
 					{
 						status = row.k("async_status");
 					}
@@ -658,7 +658,7 @@ namespace FacebookConnector
 
 		public static String ToColumnKey(String name)
 		{
-			if (Strings.vN(name))
+			if (Strings.IsNullOrEmpty(name))
 			{
 				return "";
 			}

@@ -252,7 +252,7 @@ namespace FacebookConnector
 				if (WildcardsEnabled)
 				{
 					System.String wildcardPath = this.FindWildcardPath(path);
-					if (!Strings.vN(wildcardPath))
+					if (!Strings.IsNullOrEmpty(wildcardPath))
 					{
 						if (!this.Writer.G().Equals(wildcardPath))
 						{
@@ -514,7 +514,7 @@ namespace FacebookConnector
 			System.String path = PathBuffer.ToString();
 			// Keeps the text of the configured last path so the page provider can be opened with
 			// it.
-			if (!PageProviderReady && !Strings.vN(LastPath) && LastPath.Equals(path))
+			if (!PageProviderReady && !Strings.IsNullOrEmpty(LastPath) && LastPath.Equals(path))
 			{
 				CachedText = this.TextBuffer.ToString();
 			}
@@ -605,7 +605,7 @@ namespace FacebookConnector
 		
 		protected internal void  OpenPageProvider()
 		{
-			if (!PageProviderReady && !Strings.vN(CachedText))
+			if (!PageProviderReady && !Strings.IsNullOrEmpty(CachedText))
 			{
 				PageLoader loader = (PageLoader) Context.wh("PAGEPROVIDER");
 				loader.ei(Strings.LB(this.RootName, CachedText));

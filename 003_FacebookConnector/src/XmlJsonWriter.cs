@@ -131,7 +131,7 @@ namespace FacebookConnector {
         }
         // The prefix is added only to names without a namespace colon, so already prefixed names
         // are not prefixed twice.
-        if (!Strings.vN(columnPrefix) && column.IndexOf(':') < 0) {
+        if (!Strings.IsNullOrEmpty(columnPrefix) && column.IndexOf(':') < 0) {
           column = columnPrefix + ":" + column;
         }
         if (lowerCaseNames && IsAttributeMode()) {
@@ -489,7 +489,7 @@ namespace FacebookConnector {
           } else if (concatEnabled && (concatMap.ContainsKey(concatName) || (concatMap.ContainsKey(plainName) && !concatExclusions.ContainsKey(plainName)))) {
             target = concatName;
             // An empty mapping value means the plain path itself is used as the key.
-            if (Strings.vN((string)concatMap.M(concatName))) {
+            if (Strings.IsNullOrEmpty((string)concatMap.M(concatName))) {
               target = plainName;
             }
             string text = PathIndex.GetSecondPathAt(item);
@@ -515,7 +515,7 @@ namespace FacebookConnector {
             target = null;
           } else if ((autoNaming || serializingNested) && InArrayContext) {
             target = BuildColumnName("/") + "@" + PathIndex.GetSecondNameAt(item);
-            if (PrefixEnabled && !Strings.vN(CurrentPrefix)) {
+            if (PrefixEnabled && !Strings.IsNullOrEmpty(CurrentPrefix)) {
               target = CurrentPrefix + ":" + target;
             }
           }
@@ -571,7 +571,7 @@ namespace FacebookConnector {
           if (repeatElementOrder) attributeName = (string)renameMap.M(contextPath);
         } else if (concatEnabled && (concatMap.ContainsKey(concatPath) || (concatMap.ContainsKey(contextPath) && !concatExclusions.ContainsKey(contextPath)))) {
           path = concatPath;
-          if (Strings.vN((string)concatMap.M(concatPath))) {
+          if (Strings.IsNullOrEmpty((string)concatMap.M(concatPath))) {
             path = contextPath;
           }
           // A null element contributes the literal "[null]" to a concatenation so value positions
@@ -600,7 +600,7 @@ namespace FacebookConnector {
         } else if (aliasEnabled && HasPendingArray && aliasMap.ContainsKey(contextPath)) {
           path = contextPath;
           if (repeatElementOrder) attributeName = (string)aliasMap.M(contextPath);
-        } else if (aliasEnabled && InArrayContext && !Strings.vN(WildcardPath) && aliasMap.ContainsKey(SecondaryPathBuilder.ToString())) {
+        } else if (aliasEnabled && InArrayContext && !Strings.IsNullOrEmpty(WildcardPath) && aliasMap.ContainsKey(SecondaryPathBuilder.ToString())) {
           path = SecondaryPathBuilder.ToString();
           if (repeatElementOrder) attributeName = (string)aliasMap.M(SecondaryPathBuilder.ToString());
         } else if (attributePredicatesEnabled && (aliasMap.ContainsKey(virtualContextPath + attributePredicate) || aliasMap.ContainsKey(contextPath + attributePredicate))) {
@@ -624,7 +624,7 @@ namespace FacebookConnector {
                 path = StringHelper.u(path, 0, path.Length - suffix.Length);
               }
             }
-            if (PrefixEnabled && !Strings.vN(CurrentPrefix)) {
+            if (PrefixEnabled && !Strings.IsNullOrEmpty(CurrentPrefix)) {
               path = CurrentPrefix + ":" + path;
             }
             if (repeatElementOrder) attributeName = path;
@@ -701,7 +701,7 @@ namespace FacebookConnector {
             }
             CompletedRows = new ObjectList();
           } else if (keepRowsWithoutArrays || !nestedArraysEnabled) {
-            if (Strings.vN(WildcardPath) || !(ArrayOwnerPath + "/*").Equals(WildcardPath)) {
+            if (Strings.IsNullOrEmpty(WildcardPath) || !(ArrayOwnerPath + "/*").Equals(WildcardPath)) {
               CurrentRow.k(NameIndexes.G());
               if (includeElementName) {
                 WriteNamedValue(elementNameColumn, arrayElementName);
@@ -718,7 +718,7 @@ namespace FacebookConnector {
           CurrentRow = new ObjectList();
           PendingIndexes.Clear();
           hasPendingIndex = false;
-          if (!Strings.vN(WildcardPath)) {
+          if (!Strings.IsNullOrEmpty(WildcardPath)) {
             ArrayOwnerPath = StringHelper.u(WildcardPath, 0, WildcardPath.Length - 2);
           }
         } else if (HasPendingArray && contextPath.Equals(PendingPath)) {

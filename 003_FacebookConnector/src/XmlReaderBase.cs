@@ -172,7 +172,7 @@ namespace FacebookConnector
 				index = 0;
 				while (index < segments.Length)
 				{
-					if (!Strings.vN(segments[index]))
+					if (!Strings.IsNullOrEmpty(segments[index]))
 					{
 						colon = segments[index].IndexOf(':');
 						segment = segments[index];

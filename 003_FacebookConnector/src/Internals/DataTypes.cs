@@ -16,7 +16,7 @@ namespace FacebookConnector
 			for (int i = 0; i < names.GetLength(0); i++)
 			{
 				string value = connection.GetConnectionProperty(names[i, 0]);
-				if (!Strings.vN(value))
+				if (!Strings.IsNullOrEmpty(value))
 				{
 					parameters.Set(names[i, 1], value);
 				}

@@ -122,16 +122,16 @@ namespace FacebookConnector
 				web.ReadWriteTimeout = timeout * 1000;
 			}
 			string serverCert = request.Settings.wf("sslcert");
-			if (!Strings.vN(serverCert))
+			if (!Strings.IsNullOrEmpty(serverCert))
 			{
 				// SSLServerCert: only the certificate with this thumbprint is accepted.
 				web.ServerCertificateValidationCallback = (sender, certificate, chain, errors) => certificate != null && string.Equals(new System.Security.Cryptography.X509Certificates.X509Certificate2(certificate).Thumbprint, serverCert.Replace(" ", "").Replace(":", ""), StringComparison.OrdinalIgnoreCase);
 			}
 			string proxyServer = request.Settings.wf("proxy_server");
-			if (!Strings.vN(proxyServer))
+			if (!Strings.IsNullOrEmpty(proxyServer))
 			{
 				WebProxy proxy = new WebProxy(proxyServer, Strings.xY(request.Settings.wf("proxy_port"), 80));
-				if (!Strings.vN(request.Settings.wf("proxy_user")))
+				if (!Strings.IsNullOrEmpty(request.Settings.wf("proxy_user")))
 				{
 					proxy.Credentials = new NetworkCredential(request.Settings.wf("proxy_user"), request.Settings.wf("proxy_password"));
 				}

@@ -132,7 +132,7 @@ namespace FacebookConnector
 		{
 			Key = e;
 			pathMarks.Add(akf.W());
-			if (!Strings.vN(e)) akf.Be('/').Be(e);
+			if (!Strings.IsNullOrEmpty(e)) akf.Be('/').Be(e);
 			if (akp || ako) akn.Push(akp ? "{" : "[");
 			if ((akp || ako) && !Y.d() && aka.Contains(V.d(akf)) && (akp || A(akn, akn.G() - 1)))
 			{
@@ -173,7 +173,7 @@ namespace FacebookConnector
 			{
 				tv(e, true);
 			}
-			if (!Strings.vN(e)) PopPath();
+			if (!Strings.IsNullOrEmpty(e)) PopPath();
 		}
 
 		private void PopPath()
@@ -199,7 +199,7 @@ namespace FacebookConnector
 		{
 			string path = V.d(akf);
 			if (mapped && ajz.ContainsKey(path)) Y.M(path, (string)ajz.M(path), h);
-			if (!akl && !Strings.vN(ake) && ake.Equals(path))
+			if (!akl && !Strings.IsNullOrEmpty(ake) && ake.Equals(path))
 			{
 				akk = h;
 				akl = true;
@@ -371,7 +371,7 @@ namespace FacebookConnector
 				string name = ElementName();
 				stream.akn.F(kind);
 				stream.akp = stream.ako = false;
-				if (!Strings.vN(name)) stream.ProcessKey(name);
+				if (!Strings.IsNullOrEmpty(name)) stream.ProcessKey(name);
 				stream.AppendText(value);
 				stream.EndToken(name);
 				state = stream.akn.G() == 0 ? Done : Next;
@@ -589,7 +589,7 @@ namespace FacebookConnector
 				int top = Open.Count - 1;
 				if (Open[top]) Text.Append(',');
 				Open[top] = true;
-				if (InObject && !Strings.vN(name)) Text.Append(XmlEmitter.Quote(name)).Append(':');
+				if (InObject && !Strings.IsNullOrEmpty(name)) Text.Append(XmlEmitter.Quote(name)).Append(':');
 			}
 
 			private bool InObject { get { return kinds.Count > 0 && kinds[kinds.Count - 1] == '{'; } }

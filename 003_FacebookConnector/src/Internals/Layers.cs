@@ -182,7 +182,7 @@ namespace FacebookConnector
 		/// <summary>Whether a file exists (u).</summary>
 		public static bool u(string path)
 		{
-			return !vN(path) && File.Exists(path);
+			return !IsNullOrEmpty(path) && File.Exists(path);
 		}
 
 		/// <summary>Equal without case (xv).</summary>
@@ -210,7 +210,7 @@ namespace FacebookConnector
 		/// <summary>A path with its environment variables expanded (Dv).</summary>
 		public static string Dv(string path)
 		{
-			return vN(path) ? "" : Environment.ExpandEnvironmentVariables(path);
+			return IsNullOrEmpty(path) ? "" : Environment.ExpandEnvironmentVariables(path);
 		}
 
 		/// <summary>Takes the lock file of a path: its name, or "" when another holds it (N).</summary>
@@ -245,7 +245,7 @@ namespace FacebookConnector
 		/// <summary>Deletes a file (T).</summary>
 		public static void T(string path)
 		{
-			if (!vN(path) && File.Exists(path)) File.Delete(path);
+			if (!IsNullOrEmpty(path) && File.Exists(path)) File.Delete(path);
 		}
 
 		/// <summary>Waits on the lock object (q).</summary>

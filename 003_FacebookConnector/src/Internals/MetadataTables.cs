@@ -244,7 +244,7 @@ namespace FacebookConnector
 		public static List<string[]> b(string setting, string table)
 		{
 			List<string[]> pairs = new List<string[]>();
-			if (Strings.vN(setting))
+			if (Strings.IsNullOrEmpty(setting))
 			{
 				return pairs;
 			}
@@ -427,7 +427,7 @@ namespace FacebookConnector
 		{
 			lock (running)
 			{
-				return running.FindAll(s => (Strings.vN(connectionId) || Strings.xh(s.T, connectionId)) && (Strings.vN(id) || Strings.xh(s.c, id))).ToArray();
+				return running.FindAll(s => (Strings.IsNullOrEmpty(connectionId) || Strings.xh(s.T, connectionId)) && (Strings.IsNullOrEmpty(id) || Strings.xh(s.c, id))).ToArray();
 			}
 		}
 	}

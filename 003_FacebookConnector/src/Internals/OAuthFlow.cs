@@ -62,7 +62,7 @@ namespace FacebookConnector
 		public static void u(OAuthRequest request, IRequestContext context, bool output, int mode)
 		{
 			string code = context.wn("verifier") ?? context.wn("code");
-			if (Strings.vN(code))
+			if (Strings.IsNullOrEmpty(code))
 			{
 				throw new ConnectorException("OAuthException", mode == 1
 					? "The authorization needs the user to sign in with a browser; open the authorization URL (GetUserAuthorizationURL) and pass the code it returns as Verifier."
@@ -97,7 +97,7 @@ namespace FacebookConnector
 	{
 		public static string e(string response, string format, string root, string message, string messagePaths, string codePaths, object extra)
 		{
-			if (!Strings.vN(response))
+			if (!Strings.IsNullOrEmpty(response))
 			{
 				try
 				{

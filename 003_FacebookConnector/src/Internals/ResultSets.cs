@@ -285,7 +285,7 @@ namespace FacebookConnector
 				foreach (IParameterBag field in fields)
 				{
 					string name = field.wf("ColumnName") ?? field.wf("Name");
-					if (!Strings.vN(name))
+					if (!Strings.IsNullOrEmpty(name))
 					{
 						list.Add(new EvdeFen.Sql.ColumnInfo(name, EvdeFen.Sql.ColumnInfo.DATA_TYPE_VARCHAR, 2000));
 					}

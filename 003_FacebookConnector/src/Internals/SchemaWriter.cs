@@ -81,7 +81,7 @@ namespace FacebookConnector
 			string[][] methods = { new[] { "GET", getOp }, new[] { "POST", postOp }, new[] { "MERGE", mergeOp }, new[] { "DELETE", deleteOp }, new[] { "GETDELETED", getDeletedOp } };
 			foreach (string[] method in methods)
 			{
-				if (!Strings.vN(method[1]))
+				if (!Strings.IsNullOrEmpty(method[1]))
 				{
 					text.Append("<api:script method=\"").Append(method[0]).Append("\">\r\n");
 					text.Append("  <api:call op=\"").Append(Xml(method[1])).Append("\">\r\n");

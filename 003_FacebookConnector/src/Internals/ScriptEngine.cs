@@ -384,7 +384,7 @@ namespace FacebookConnector
 
 		private static bool Matches(string wanted, string name)
 		{
-			return Strings.vN(wanted) || string.Equals(wanted, name, StringComparison.OrdinalIgnoreCase);
+			return Strings.IsNullOrEmpty(wanted) || string.Equals(wanted, name, StringComparison.OrdinalIgnoreCase);
 		}
 
 		private static IEnumerable<string> TableFiles(ExecutionSession session)
@@ -401,7 +401,7 @@ namespace FacebookConnector
 
 		private static string TableFile(ExecutionSession session, string table)
 		{
-			if (Strings.vN(table))
+			if (Strings.IsNullOrEmpty(table))
 			{
 				return null;
 			}
@@ -499,7 +499,7 @@ namespace FacebookConnector
 						if (a.TryGetValue("attr", out value))
 						{
 							string name = value.StartsWith("_input.") ? value.Substring(7) : value;
-							if (Strings.vN(input.wf(name)) || !value.StartsWith("_input."))
+							if (Strings.IsNullOrEmpty(input.wf(name)) || !value.StartsWith("_input."))
 							{
 								input.hQ(name, a.TryGetValue("value", out value) ? value : "");
 							}
@@ -525,7 +525,7 @@ namespace FacebookConnector
 		/// <summary>"facebookadoSelectOperation" or "TestConnection": the type registered under the key ending in FACEBOOKADOOPS.SELECTOPERATION or .TESTCONNECTION.</summary>
 		internal static IRequestHandler Operation(string op)
 		{
-			if (Strings.vN(op))
+			if (Strings.IsNullOrEmpty(op))
 			{
 				return null;
 			}
@@ -569,7 +569,7 @@ namespace FacebookConnector
 		/// <summary>The plan of a script path: the file when it exists, a metadata script the provider answers, a registered procedure, or null.</summary>
 		public ExecutionPlan G(string path)
 		{
-			if (Strings.vN(path))
+			if (Strings.IsNullOrEmpty(path))
 			{
 				return null;
 			}
@@ -796,7 +796,7 @@ namespace FacebookConnector
 				{
 					// The run's own input comes back on its rows; only a new token is a next page.
 					string token = row.wf("rows@next");
-					if (!Strings.vN(token) && token != given)
+					if (!Strings.IsNullOrEmpty(token) && token != given)
 					{
 						next = token;
 					}

@@ -349,7 +349,7 @@ namespace FacebookConnector
 		public string aM()
 		{
 			string location = GetConnectionProperty("location");
-			if (!Strings.vN(location))
+			if (!Strings.IsNullOrEmpty(location))
 			{
 				return Environment.ExpandEnvironmentVariables(location);
 			}

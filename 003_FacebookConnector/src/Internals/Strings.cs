@@ -49,12 +49,6 @@ namespace FacebookConnector
 			return value.ToString(CultureInfo.InvariantCulture);
 		}
 
-		/// <summary>Null or empty.</summary>
-		public static bool vN(string value)
-		{
-			return string.IsNullOrEmpty(value);
-		}
-
 		/// <summary>Equal without regard to case.</summary>
 		public static bool xh(string a, string b)
 		{
