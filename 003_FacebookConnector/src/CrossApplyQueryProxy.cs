@@ -64,7 +64,7 @@ namespace FacebookConnector {
 				// no match, the column stays plain.
 				for(int j=0; j<h.Size(); j++) {
 					SqlColumn c=h.Get( j);
-					if(Strings.xh(r.GetAlias(), c.GetAlias())) {
+					if(Strings.EqualsIgnoreCase(r.GetAlias(), c.GetAlias())) {
 						ol[i]=new ColumnBinding( r, j, null);
 						break;
 					}
@@ -119,13 +119,13 @@ namespace FacebookConnector {
 				if(ca.GetColumnDefinitions().Size()==0) {
 					throw SqlErrors.C("SqlException", "Table-valued function requires '{0}' at least 1 column definition in the WITH clause.", new object[]{func_name});
 				}
-				if(Strings.xh("JSONTABLE", func_name)) {
+				if(Strings.EqualsIgnoreCase("JSONTABLE", func_name)) {
 					qe.Add(new JsonTableFunction(rs, i, ca)); // Add a JSONTABLE result-set modifier
-				} else	if(Strings.xh("XMLTABLE", func_name)) {
+				} else	if(Strings.EqualsIgnoreCase("XMLTABLE", func_name)) {
 					qe.Add(new XmlTableFunction(rs, i, ca)); // Add a XMLTABLE result-set modifier
-				} else	if(Strings.xh("CSVTABLE", func_name)) {
+				} else	if(Strings.EqualsIgnoreCase("CSVTABLE", func_name)) {
 					qe.Add(new CsvTableFunction(rs, i, ca)); // Add a CSVTABLE result-set modifier
-				} else	if(Strings.xh("DELIMITEDTABLE", func_name)) {
+				} else	if(Strings.EqualsIgnoreCase("DELIMITEDTABLE", func_name)) {
 					// DELIMITEDTABLE takes exactly one column definition; the WITH clause needs at
 					// least one for every function.
 					if(ca.GetColumnDefinitions().Size()>1) {

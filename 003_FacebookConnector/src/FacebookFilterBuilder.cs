@@ -456,7 +456,7 @@ namespace FacebookConnector
                                         // With enhanced SQL off, an unsupported filter on
                                         // AdInsights is ignored only for its report-option columns
                                         // and for Target; anything else throws.
-                                        flag = (!Strings.xh(sqlStatement.GetTableName(), "AdInsights") || !Strings.xh(text4, "DatePreset") && !Strings.xh(text4, "DateStart") && !Strings.xh(text4, "DateEnd") && !Strings.xh(text4, "TimeIncrement") && !Strings.xh(text4, "Level") && !Strings.xh(text4, "AdEffectiveStatus")) && !Strings.xh(text4, "Target");
+                                        flag = (!Strings.EqualsIgnoreCase(sqlStatement.GetTableName(), "AdInsights") || !Strings.EqualsIgnoreCase(text4, "DatePreset") && !Strings.EqualsIgnoreCase(text4, "DateStart") && !Strings.EqualsIgnoreCase(text4, "DateEnd") && !Strings.EqualsIgnoreCase(text4, "TimeIncrement") && !Strings.EqualsIgnoreCase(text4, "Level") && !Strings.EqualsIgnoreCase(text4, "AdEffectiveStatus")) && !Strings.EqualsIgnoreCase(text4, "Target");
                                         if (!flag) {
                                             return;
                                         }

@@ -152,7 +152,7 @@ namespace FacebookConnector
             RequestParams.hQ("InsightName", insightName);
             RequestParams.hQ("Period", period);
             RequestParams.hQ("Target", model.wn("target"));
-            if (Strings.xh(insightName, "POST_REACTIONS_BY_TYPE_TOTAL"))
+            if (Strings.EqualsIgnoreCase(insightName, "POST_REACTIONS_BY_TYPE_TOTAL"))
             {
                 RequestParams.hQ("Period", "lifetime");
             }

@@ -53,7 +53,7 @@ namespace FacebookConnector
 
 			}
 
-			string url = (Strings.xh(MediaType, "videos") ? "https://graph-video.facebook.com/v{0}/" : "https://graph.facebook.com/v{0}/");
+			string url = (Strings.EqualsIgnoreCase(MediaType, "videos") ? "https://graph-video.facebook.com/v{0}/" : "https://graph.facebook.com/v{0}/");
 
 			string target = context.wn("Target");
 
@@ -121,7 +121,7 @@ namespace FacebookConnector
 
 				string LS = "url";
 
-				if (Strings.xh(MediaType, "videos"))
+				if (Strings.EqualsIgnoreCase(MediaType, "videos"))
 
 				{
 
@@ -143,7 +143,7 @@ namespace FacebookConnector
 
 			}
 
-			if (!Strings.xh(MediaType, "videos"))
+			if (!Strings.EqualsIgnoreCase(MediaType, "videos"))
 
 			{
 
@@ -243,7 +243,7 @@ namespace FacebookConnector
 
 			{
 
-				if (Strings.xh(Strings.ww(Strings.LT(ame)), "Interrupted."))
+				if (Strings.EqualsIgnoreCase(Strings.ww(Strings.LT(ame)), "Interrupted."))
 
 				{
 
@@ -409,7 +409,7 @@ namespace FacebookConnector
 
 			string extension = Strings.H(fileName).Substring(1);
 
-			if (Strings.xh(type, "videos"))
+			if (Strings.EqualsIgnoreCase(type, "videos"))
 
 			{
 

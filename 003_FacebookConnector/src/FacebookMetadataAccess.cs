@@ -110,79 +110,79 @@ namespace FacebookConnector {
 		/// </summary>
 		public override EvdeFen.Sql.ColumnInfo[] GetColumns(string catalog, string schema, string table) {
 			ColumnMetadata metadata;
-			bool skip = !Strings.xh("sys_catalogs", table);
+			bool skip = !Strings.EqualsIgnoreCase("sys_catalogs", table);
 			if (!skip) {
 				metadata = this.GetCatalogsMetadata();
 			} else {
-				skip = !Strings.xh("sys_schemas", table);
+				skip = !Strings.EqualsIgnoreCase("sys_schemas", table);
 				if (!skip) {
 					metadata = this.GetSchemasMetadata();
 				} else {
-					skip = !Strings.xh("sys_tables", table);
+					skip = !Strings.EqualsIgnoreCase("sys_tables", table);
 					if (!skip) {
 						metadata = this.GetTablesMetadata();
 					} else {
-						skip = !Strings.xh("sys_views", table);
+						skip = !Strings.EqualsIgnoreCase("sys_views", table);
 						if (!skip) {
 							metadata = this.GetViewsMetadata();
 						} else {
-							skip = !Strings.xh("sys_tablesviews", table);
+							skip = !Strings.EqualsIgnoreCase("sys_tablesviews", table);
 							if (!skip) {
 								metadata = this.GetTablesViewsMetadata();
 							} else {
-								skip = !Strings.xh("sys_tablecolumns", table);
+								skip = !Strings.EqualsIgnoreCase("sys_tablecolumns", table);
 								if (!skip) {
 									metadata = this.GetTableColumnsMetadata();
 								} else {
-									skip = !Strings.xh("sys_viewcolumns", table);
+									skip = !Strings.EqualsIgnoreCase("sys_viewcolumns", table);
 									if (!skip) {
 										metadata = this.GetViewColumnsMetadata();
 									} else {
-										skip = !Strings.xh("sys_procedures", table);
+										skip = !Strings.EqualsIgnoreCase("sys_procedures", table);
 										if (!skip) {
 											metadata = this.GetProceduresMetadata();
 										} else {
-											skip = !Strings.xh("sys_procedureparameters", table);
+											skip = !Strings.EqualsIgnoreCase("sys_procedureparameters", table);
 											if (!skip) {
 												metadata = this.GetProcedureParametersMetadata();
 											} else {
-												skip = !Strings.xh("sys_keycolumns", table);
+												skip = !Strings.EqualsIgnoreCase("sys_keycolumns", table);
 												if (!skip) {
 													metadata = this.GetKeyColumnsMetadata();
 												} else {
-													skip = !Strings.xh("sys_foreignkeys", table);
+													skip = !Strings.EqualsIgnoreCase("sys_foreignkeys", table);
 													if (!skip) {
 														metadata = this.GetForeignKeysMetadata();
 													} else {
-														skip = !Strings.xh("sys_connection_props", table) && !Strings.xh("sys_connection_properties", table);
+														skip = !Strings.EqualsIgnoreCase("sys_connection_props", table) && !Strings.EqualsIgnoreCase("sys_connection_properties", table);
 														if (!skip) {
 															metadata = this.GetConnectionPropsMetadata();
 														} else {
-															skip = !Strings.xh("sys_sqlinfo", table);
+															skip = !Strings.EqualsIgnoreCase("sys_sqlinfo", table);
 															if (!skip) {
 																metadata = this.GetSqlInfoMetadata();
 															} else {
-																skip = !Strings.xh("sys_querystats", table);
+																skip = !Strings.EqualsIgnoreCase("sys_querystats", table);
 																if (!skip) {
 																	metadata = this.GetQueryStatsMetadata();
 																} else {
-																	skip = !Strings.xh("sys_syncstatus", table);
+																	skip = !Strings.EqualsIgnoreCase("sys_syncstatus", table);
 																	if (!skip) {
 																		metadata = this.GetSyncStatusMetadata();
 																	} else {
-																		skip = !Strings.xh("sys_identity", table);
+																		skip = !Strings.EqualsIgnoreCase("sys_identity", table);
 																		if (!skip) {
 																			metadata = this.GetIdentityMetadata();
 																		} else {
-																			skip = !Strings.xh("sys_indexes", table);
+																			skip = !Strings.EqualsIgnoreCase("sys_indexes", table);
 																			if (!skip) {
 																				metadata = this.GetIndexesMetadata();
 																			} else {
-																				skip = !Strings.xh("sys_options", table);
+																				skip = !Strings.EqualsIgnoreCase("sys_options", table);
 																				if (!skip) {
 																					metadata = this.GetOptionsMetadata();
 																				} else {
-																					skip = !Strings.xh("sys_information", table);
+																					skip = !Strings.EqualsIgnoreCase("sys_information", table);
 																					if (!skip) {
 																						metadata = this.GetInformationMetadata();
 																					} else {
@@ -298,28 +298,28 @@ namespace FacebookConnector {
 			// result is returned. A clause that is absent lists everything.
 			skip = sqlQueryStatement.GetCriteria() != null && (criteria == null || criteria.Equals(false));
 			if (!skip) {
-				skip = !Strings.xh("sys_catalogs", sqlQueryStatement.GetTableName());
+				skip = !Strings.EqualsIgnoreCase("sys_catalogs", sqlQueryStatement.GetTableName());
 				if (!skip) {
 					list = this.ListCatalogs(FacebookMetadataAccess.customCatalogSpecs);
 				} else {
-					skip = !Strings.xh("sys_schemas", sqlQueryStatement.GetTableName());
+					skip = !Strings.EqualsIgnoreCase("sys_schemas", sqlQueryStatement.GetTableName());
 					if (!skip) {
 						list = this.ListSchemas(catalogName);
 					} else {
-						skip = !Strings.xh("sys_tables", sqlQueryStatement.GetTableName());
+						skip = !Strings.EqualsIgnoreCase("sys_tables", sqlQueryStatement.GetTableName());
 						if (!skip) {
 							String[] tableTypes = this.GetCriteriaValues(sqlQueryStatement, "TableType", parameters);
 							list = this.ListTables(catalogName, schemaName, tableName, tableTypes, FacebookMetadataAccess.customTableSpecs);
 						} else {
-							skip = !Strings.xh("sys_views", sqlQueryStatement.GetTableName());
+							skip = !Strings.EqualsIgnoreCase("sys_views", sqlQueryStatement.GetTableName());
 							if (!skip) {
 								list = this.ListViews(catalogName, schemaName, tableName, FacebookMetadataAccess.customViewSpecs);
 							} else {
-								skip = !Strings.xh("sys_tablesviews", sqlQueryStatement.GetTableName());
+								skip = !Strings.EqualsIgnoreCase("sys_tablesviews", sqlQueryStatement.GetTableName());
 								if (!skip) {
 									list = this.ListTablesViews(catalogName, schemaName, tableName);
 								} else {
-									skip = !Strings.xh("sys_tablecolumns", sqlQueryStatement.GetTableName());
+									skip = !Strings.EqualsIgnoreCase("sys_tablecolumns", sqlQueryStatement.GetTableName());
 									if (!skip) {
 										String isKeyValue = this.GetCriteriaValue(sqlQueryStatement, "IsKey", parameters);
 										bool onlyKey = Strings.xj(isKeyValue, false);
@@ -328,7 +328,7 @@ namespace FacebookConnector {
 										// ListColumns.
 										list = this.ListColumns(catalogName, schemaName, tableName, columnName, (onlyKey ? 3 : 1), pseudoColumnsOnly, FacebookMetadataAccess.customTableColumnSpecs);
 									} else {
-										skip = !Strings.xh("sys_viewcolumns", sqlQueryStatement.GetTableName());
+										skip = !Strings.EqualsIgnoreCase("sys_viewcolumns", sqlQueryStatement.GetTableName());
 										if (!skip) {
 											String isKeyValue = this.GetCriteriaValue(sqlQueryStatement, "IsKey", parameters);
 											bool onlyKey = Strings.xj(isKeyValue, false);
@@ -336,11 +336,11 @@ namespace FacebookConnector {
 											// view-specific custom columns.
 											list = this.ListColumns(catalogName, schemaName, tableName, columnName, (onlyKey ? 3 : 1), pseudoColumnsOnly, FacebookMetadataAccess.customViewColumnSpecs);
 										} else {
-											skip = !Strings.xh("sys_indexes", sqlQueryStatement.GetTableName());
+											skip = !Strings.EqualsIgnoreCase("sys_indexes", sqlQueryStatement.GetTableName());
 											if (!skip) {
 												list = this.ListIndexes(catalogName, schemaName, tableName);
 											} else {
-												skip = !Strings.xh("sys_procedures", sqlQueryStatement.GetTableName());
+												skip = !Strings.EqualsIgnoreCase("sys_procedures", sqlQueryStatement.GetTableName());
 												if (!skip) {
 													// Procedure queries re-read catalog and schema as
 													// plain values, so a schema pattern set above still
@@ -358,7 +358,7 @@ namespace FacebookConnector {
 													list = this.ListProcedures(catalogName, schemaName, procedureName, procType);
 												}
 												else {
-													skip = !Strings.xh("sys_procedureparameters", sqlQueryStatement.GetTableName());
+													skip = !Strings.EqualsIgnoreCase("sys_procedureparameters", sqlQueryStatement.GetTableName());
 													if (!skip) {
 														catalogName = this.GetCriteriaValue(sqlQueryStatement, "CatalogName", parameters);
 														schemaName = this.GetCriteriaValue(sqlQueryStatement, "SchemaName", parameters);
@@ -369,7 +369,7 @@ namespace FacebookConnector {
 														list = this.ListProcedureParameters(catalogName, schemaName, procedureName, paramName);
 													}
 													else {
-														skip = !Strings.xh("sys_keycolumns", sqlQueryStatement.GetTableName());
+														skip = !Strings.EqualsIgnoreCase("sys_keycolumns", sqlQueryStatement.GetTableName());
 														if (!skip) {
 															String isForeignKeyValue = this.GetCriteriaValue(sqlQueryStatement, "IsForeignKey", parameters);
 															bool onlyForeignKeys = Strings.xj(isForeignKeyValue, false);
@@ -390,20 +390,20 @@ namespace FacebookConnector {
 															list = this.ListKeyColumns(catalogName, schemaName, tableName, columnName, keyOption, pseudoColumnsOnly, null);
 														}
 														else {
-															skip = !Strings.xh("sys_foreignkeys", sqlQueryStatement.GetTableName());
+															skip = !Strings.EqualsIgnoreCase("sys_foreignkeys", sqlQueryStatement.GetTableName());
 															if (!skip) {
 																// Option 5 lists imported keys. Option 6 is chosen
 																// only when ForeignKeyType equals
 																// FOREIGNKEY_TYPE_EXPORT.
 																int foreignKeyOption = 5;
 																String foreignKeyType = this.GetCriteriaValue(sqlQueryStatement, "ForeignKeyType", parameters);
-																skip = !Strings.xh("FOREIGNKEY_TYPE_EXPORT", foreignKeyType);
+																skip = !Strings.EqualsIgnoreCase("FOREIGNKEY_TYPE_EXPORT", foreignKeyType);
 																if (!skip) {
 																	foreignKeyOption = 6;
 																}
 																list = this.ListForeignKeys(catalogName, schemaName, tableName, columnName, foreignKeyOption, pseudoColumnsOnly, null);
 															} else {
-																skip = !Strings.xh("sys_connection_props", sqlQueryStatement.GetTableName()) && !Strings.xh("sys_connection_properties", sqlQueryStatement.GetTableName());
+																skip = !Strings.EqualsIgnoreCase("sys_connection_props", sqlQueryStatement.GetTableName()) && !Strings.EqualsIgnoreCase("sys_connection_properties", sqlQueryStatement.GetTableName());
 																if (!skip) {
 																	var propertyTable = ProviderSettings.BuildConnectionProperties();
 
@@ -459,34 +459,34 @@ namespace FacebookConnector {
 																	propertyTable.W();
 																	list = propertyTable.I();
 																} else {
-																	skip = !Strings.xh("sys_sqlinfo", sqlQueryStatement.GetTableName());
+																	skip = !Strings.EqualsIgnoreCase("sys_sqlinfo", sqlQueryStatement.GetTableName());
 																	if (!skip) {
 																		// sys_sqlinfo filters on the raw criteria node
 																		// rather than on named values. See ListSqlInfo.
 																		list = this.ListSqlInfo(sqlQueryStatement.GetCriteria(), this.connection);
 																	} else {
-																		skip = !Strings.xh("sys_querystats", sqlQueryStatement.GetTableName());
+																		skip = !Strings.EqualsIgnoreCase("sys_querystats", sqlQueryStatement.GetTableName());
 																		if (!skip) {
 																			String id = this.GetCriteriaValue(sqlQueryStatement, "Id", parameters);
 																			String connectionId = this.GetCriteriaValue(sqlQueryStatement, "ConnectionId", parameters);
 																			list = this.ListQueryStats(connectionId, id);
 																		} else {
-																			skip = !Strings.xh("sys_syncstatus", sqlQueryStatement.GetTableName());
+																			skip = !Strings.EqualsIgnoreCase("sys_syncstatus", sqlQueryStatement.GetTableName());
 																			if (!skip) {
 																				String replicateQuery = this.GetCriteriaValue(sqlQueryStatement, "Query", parameters);
 																				list = this.ListSyncStatus(replicateQuery);
 																			} else {
-																				skip = !Strings.xh("sys_identity", sqlQueryStatement.GetTableName());
+																				skip = !Strings.EqualsIgnoreCase("sys_identity", sqlQueryStatement.GetTableName());
 																				if (!skip) {
 																					list = this.ListIdentity();
 																				} else {
-																					skip = !Strings.xh("sys_options", sqlQueryStatement.GetTableName());
+																					skip = !Strings.EqualsIgnoreCase("sys_options", sqlQueryStatement.GetTableName());
 																					if (!skip) {
 																						// sys_options is filtered the same way as
 																						// sys_sqlinfo.
 																						list = FacebookMetadataAccess.ListOptions(sqlQueryStatement.GetCriteria());
 																					} else {
-																						skip = !Strings.xh("sys_information", sqlQueryStatement.GetTableName());
+																						skip = !Strings.EqualsIgnoreCase("sys_information", sqlQueryStatement.GetTableName());
 																						if (!skip) {
 																							list = this.ListInformation();
 																						}
@@ -808,7 +808,7 @@ namespace FacebookConnector {
 
 				// Only a TableType equal to TABLE counts as a table here. Every other type, not
 				// just VIEW, fills the view spec slots.
-				var isTable = Strings.xh("TABLE", tableInfo.GetTableType());
+				var isTable = Strings.EqualsIgnoreCase("TABLE", tableInfo.GetTableType());
 				if (customTableSpecs != null) {
 					foreach (var spec in customTableSpecs) {
 						if (isTable) {
@@ -899,7 +899,7 @@ namespace FacebookConnector {
 						continue;
 					}
 				}
-				if (columnName != null && !Strings.xh(columnName, columns.u(index))) {
+				if (columnName != null && !Strings.EqualsIgnoreCase(columnName, columns.u(index))) {
 					continue;
 				}
 				row.hQ("CatalogName", columnInfo.GetCatalogName());
@@ -1899,7 +1899,7 @@ namespace FacebookConnector {
 			if (Strings.IsNullOrEmpty(tableType)) {
 				tableType = tableInfo.GetTableType();
 			}
-			bool isView = Strings.xh("VIEW", tableType);
+			bool isView = Strings.EqualsIgnoreCase("VIEW", tableType);
 			string text = Strings.xj(tableInfo.GetExtraInfo("IsUpdateable"), !isView) ? "true" : "false";
 			return text;
 		}
@@ -2045,7 +2045,7 @@ namespace FacebookConnector {
 				this.ExtraInfoKey = extraInfoKey;
 			}
 			public bool HasSameColumnName(FacebookMetadataAccess.CustomColumnSpec other) {
-				if (Strings.xh(this.ColumnName, other.ColumnName)) {
+				if (Strings.EqualsIgnoreCase(this.ColumnName, other.ColumnName)) {
 					return true;
 				}
 				return false;

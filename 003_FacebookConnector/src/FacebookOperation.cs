@@ -352,11 +352,11 @@ namespace FacebookConnector {
 			{
 				PrepareComments(p);
 			}
-			else if (!(!Strings.xh(RelationType, "conversations")))
+			else if (!(!Strings.EqualsIgnoreCase(RelationType, "conversations")))
 			{
 				PrepareConversations(p);
 			}
-			else if (!(!Strings.xh(RelationType, "conversationMessages")))
+			else if (!(!Strings.EqualsIgnoreCase(RelationType, "conversationMessages")))
 			{
 				PrepareConversationMessages(p);
 			}

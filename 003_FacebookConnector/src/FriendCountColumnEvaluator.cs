@@ -13,7 +13,7 @@ namespace FacebookConnector {
             bool result;
             // Counts COUNT formula columns on the Friends table as included, whatever the base
             // evaluator decides.
-            bool flag2 = !(column is EvdeFen.Sql.SqlFormulaColumn) || !Strings.xh(this.table.GetName(), "Friends") || !Strings.xh(column.GetColumnName(), "COUNT");
+            bool flag2 = !(column is EvdeFen.Sql.SqlFormulaColumn) || !Strings.EqualsIgnoreCase(this.table.GetName(), "Friends") || !Strings.EqualsIgnoreCase(column.GetColumnName(), "COUNT");
             if (!flag2) {
                 flag = true;
             }

@@ -59,7 +59,7 @@ namespace FacebookConnector
         this.RequestParams.hQ("state", context.wn("State"));
         // The fixed state and callback are used when client_id is the placeholder value or the
         // callback is already the default one.
-        flag = !Strings.xh("YOUR_FACEBOOK_APP_ID", this.RequestParams.wf("client_id")) && !Strings.xh("https://oauth.example/oauth/", this.RequestParams.wf("callback_url"));
+        flag = !Strings.EqualsIgnoreCase("YOUR_FACEBOOK_APP_ID", this.RequestParams.wf("client_id")) && !Strings.EqualsIgnoreCase("https://oauth.example/oauth/", this.RequestParams.wf("callback_url"));
         if (!flag) {
             this.RequestParams.hQ("state", "http://localhost:33333/");
             this.RequestParams.hQ("callback_url", "https://oauth.example/oauth/");

@@ -279,7 +279,7 @@ namespace FacebookConnector {
               // Throws NullReferenceException when columns is null, which happens when neither the
               // script nor inner access provided any.
               foreach (EvdeFen.Sql.ColumnInfo column in columns) {
-                if (!Strings.xh(currentTable, column.GetTableName()) || !Strings.xh(currentSchema, column.GetSchemaName()) || !Strings.xh(currentCatalog, column.GetCatalogName())) {
+                if (!Strings.EqualsIgnoreCase(currentTable, column.GetTableName()) || !Strings.EqualsIgnoreCase(currentSchema, column.GetSchemaName()) || !Strings.EqualsIgnoreCase(currentCatalog, column.GetCatalogName())) {
                   GenerateSchemaFile(column.GetCatalogName(), column.GetSchemaName(), column.GetTableName());
                   currentCatalog = column.GetCatalogName();
                   currentSchema = column.GetSchemaName();
@@ -330,7 +330,7 @@ namespace FacebookConnector {
         } catch (FilterException ex) {
           // A 404 on a case-sensitive source is rethrown with a hint about identifier case,
           // keeping the original code and inner exception.
-          if (Connection.tc(DbOptions.CaseSensitive, false) && Strings.xh("404", ex.u())) {
+          if (Connection.tc(DbOptions.CaseSensitive, false) && Strings.EqualsIgnoreCase("404", ex.u())) {
             throw MessageFormatter.y(ex.u(), ex.W() + "\r\nHint: {0} identifiers are case-sensitive. Please make sure that the catalog, schema, table and procedure names are spelled in the correct case.", ex, new object[]{ ProviderSettings.DataSourceName });
           }
           throw;
@@ -421,7 +421,7 @@ namespace FacebookConnector {
         try {
           rows = ExecuteAndCollect(null, null, 0, scriptUri, input, 0, AuthLevel.SELECTONLY);
         } catch (FilterException ex) {
-          if (Connection.tc(DbOptions.CaseSensitive, false) && Strings.xh("404", ex.u())) {
+          if (Connection.tc(DbOptions.CaseSensitive, false) && Strings.EqualsIgnoreCase("404", ex.u())) {
             throw MessageFormatter.y(ex.u(), ex.W() + "\r\nHint: {0} identifiers are case-sensitive. Please make sure that the catalog, schema, table and procedure names are spelled in the correct case.", ex, new object[]{ ProviderSettings.DataSourceName });
           }
           throw;
@@ -487,7 +487,7 @@ namespace FacebookConnector {
         try {
           rows = ExecuteAndCollect(null, null, 0, scriptUri, input, 0, AuthLevel.SELECTONLY);
         } catch (FilterException ex) {
-          if (Connection.tc(DbOptions.CaseSensitive, false) && Strings.xh("404", ex.u())) {
+          if (Connection.tc(DbOptions.CaseSensitive, false) && Strings.EqualsIgnoreCase("404", ex.u())) {
             throw MessageFormatter.y(ex.u(), ex.W() + "\r\nHint: {0} identifiers are case-sensitive. Please make sure that the catalog, schema, table and procedure names are spelled in the correct case.", ex, new object[]{ ProviderSettings.DataSourceName });
           }
           throw;
@@ -877,7 +877,7 @@ namespace FacebookConnector {
           try {
             rows = ExecuteAndCollect(null, null, 0, scriptUri, input, 0, AuthLevel.SELECTONLY);
           } catch (FilterException ex) {
-            if (Connection.tc(DbOptions.CaseSensitive, false) && Strings.xh("404", ex.u())) {
+            if (Connection.tc(DbOptions.CaseSensitive, false) && Strings.EqualsIgnoreCase("404", ex.u())) {
               throw MessageFormatter.y(ex.u(), ex.W() + "\r\nHint: {0} identifiers are case-sensitive. Please make sure that the catalog, schema, table and procedure names are spelled in the correct case.", ex, new object[]{ ProviderSettings.DataSourceName });
             }
             throw;
@@ -913,7 +913,7 @@ namespace FacebookConnector {
           try {
             rows = ExecuteAndCollect(null, null, 0, scriptUri, input, 0, AuthLevel.SELECTONLY);
           } catch (FilterException ex) {
-            if (Connection.tc(DbOptions.CaseSensitive, false) && Strings.xh("404", ex.u())) {
+            if (Connection.tc(DbOptions.CaseSensitive, false) && Strings.EqualsIgnoreCase("404", ex.u())) {
               throw MessageFormatter.y(ex.u(), ex.W() + "\r\nHint: {0} identifiers are case-sensitive. Please make sure that the catalog, schema, table and procedure names are spelled in the correct case.", ex, new object[]{ ProviderSettings.DataSourceName });
             }
             throw;
@@ -1000,7 +1000,7 @@ namespace FacebookConnector {
           try {
             rows = ExecuteAndCollect(null, null, 0, scriptUri, input, 0, AuthLevel.SELECTONLY);
           } catch (FilterException ex) {
-            if (Connection.tc(DbOptions.CaseSensitive, false) && Strings.xh("404", ex.u())) {
+            if (Connection.tc(DbOptions.CaseSensitive, false) && Strings.EqualsIgnoreCase("404", ex.u())) {
               throw MessageFormatter.y(ex.u(), ex.W() + "\r\nHint: {0} identifiers are case-sensitive. Please make sure that the catalog, schema, table and procedure names are spelled in the correct case.", ex, new object[]{ ProviderSettings.DataSourceName });
             }
             throw;
@@ -1244,7 +1244,7 @@ namespace FacebookConnector {
             bool excluded = false;
             if (excludeColumns != null) {
               for(int i = 0;i < excludeColumns.Length; i++) {
-                if (Strings.xh(excludeColumns[i], Key)){
+                if (Strings.EqualsIgnoreCase(excludeColumns[i], Key)){
                   excluded = true;
                 }
               }
@@ -1269,7 +1269,7 @@ namespace FacebookConnector {
             bool excluded = false;
             if (excludeColumns != null) {
               for(int i = 0;i < excludeColumns.Length; i++) {
-                if (Strings.xh(excludeColumns[i], Key)){
+                if (Strings.EqualsIgnoreCase(excludeColumns[i], Key)){
                   excluded = true;
                 }
               }

@@ -807,7 +807,7 @@ namespace FacebookConnector {
 		}
 
 		private bool NeedsReencryption(string[] c) {
-			if (!Strings.xh("AES256PKNEW", c[0]) && !Strings.IsNullOrEmpty(this.GetProperty("OAuthEncryptKey")))
+			if (!Strings.EqualsIgnoreCase("AES256PKNEW", c[0]) && !Strings.IsNullOrEmpty(this.GetProperty("OAuthEncryptKey")))
 				return true;
 			return false;
 		}

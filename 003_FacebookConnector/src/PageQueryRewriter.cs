@@ -17,7 +17,7 @@ namespace FacebookConnector
             if (query.GetStatementType() == StatementType.SELECT)
             {
                 string tableName = sqlQuery.GetQuery().GetStatement().GetTableName();
-                if (Strings.xh(tableName, "Pages"))
+                if (Strings.EqualsIgnoreCase(tableName, "Pages"))
                 {
                     SqlQueryStatement select = sqlQuery.GetQuery().GetSelect();
                     if (select.GetCriteria() != null)

@@ -189,19 +189,19 @@ namespace FacebookConnector
 				if (RequestParams.wf(columnName) != null)
 				{
 					RequestParams.hQ("FieldType#", ColumnDefinitionFactory.N(Columns.z(index)));
-					if (Strings.xh(Columns.j(0), "Posts"))
+					if (Strings.EqualsIgnoreCase(Columns.j(0), "Posts"))
 					{
-						if ((Strings.xh(columnName, "Link") && Query.GetStatementType() == StatementType.INSERT && Strings.xj(Connection.GetConnectionProperty("UploadLinkedMedia"), false)) && !mediaAttached)
+						if ((Strings.EqualsIgnoreCase(columnName, "Link") && Query.GetStatementType() == StatementType.INSERT && Strings.xj(Connection.GetConnectionProperty("UploadLinkedMedia"), false)) && !mediaAttached)
 						{
 							String mediaId = UploadMedia(RequestParams.wf(columnName));
 							if (!Strings.IsNullOrEmpty(mediaId))
 							{
-								if (Strings.xh(mediaId, "video"))
+								if (Strings.EqualsIgnoreCase(mediaId, "video"))
 								{
 									return false;
 								}
 
-								if (!Strings.xh("notlocalmedia", mediaId))
+								if (!Strings.EqualsIgnoreCase("notlocalmedia", mediaId))
 								{
 									fieldName = "attached_media";
 									fieldValue = "[{\"media_fbid\":\"" + mediaId + "\"}]";
@@ -216,7 +216,7 @@ namespace FacebookConnector
 							}
 
 						}
-						else if (Strings.xh(columnName, "ObjectId") && !mediaAttached)
+						else if (Strings.EqualsIgnoreCase(columnName, "ObjectId") && !mediaAttached)
 						{
 							fieldName = "attached_media";
 							fieldValue = "[{\"media_fbid\":\"" + fieldValue + "\"}]";
@@ -237,7 +237,7 @@ namespace FacebookConnector
 		private String UploadMedia(String source)
 		{
 			String mediaKind = FacebookMediaUploader.GetMediaKind(source);
-			if (Strings.xh("notlocalmedia", mediaKind))
+			if (Strings.EqualsIgnoreCase("notlocalmedia", mediaKind))
 			{
 				return "notlocalmedia";
 			}
@@ -246,7 +246,7 @@ namespace FacebookConnector
 			Strings.DZ(RequestParams, uploadParams, false);
 			uploadParams.hQ("Source", source);
 			uploadParams.hQ("MediaType", mediaKind);
-			if (Strings.xh(mediaKind, "videos"))
+			if (Strings.EqualsIgnoreCase(mediaKind, "videos"))
 			{
 				uploadParams.hQ("Title", Context.wn("message"));
 				uploadParams.hQ("Description", Context.wn("description"));

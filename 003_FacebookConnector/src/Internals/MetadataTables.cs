@@ -28,7 +28,7 @@ namespace FacebookConnector
 			TableInfoList tables = new TableInfoList();
 			foreach (TableInfo info in GetTables(catalog, schema, table) ?? new TableInfo[0])
 			{
-				if (types != null && types.Length > 0 && Array.FindIndex(types, t => Strings.xh(t, info.GetTableType())) < 0)
+				if (types != null && types.Length > 0 && Array.FindIndex(types, t => Strings.EqualsIgnoreCase(t, info.GetTableType())) < 0)
 				{
 					continue;
 				}
@@ -155,7 +155,7 @@ namespace FacebookConnector
 			{
 				return value != null && LikeMatcher.E(value, Strings.vj(pattern));
 			}
-			return Strings.xh(value, pattern);
+			return Strings.EqualsIgnoreCase(value, pattern);
 		}
 
 		/// <summary>A named field of a listing entry.</summary>
@@ -257,7 +257,7 @@ namespace FacebookConnector
 					continue;
 				}
 				string t = pair.Substring(0, eq).Trim();
-				if (t == "*" || Strings.xh(t, table))
+				if (t == "*" || Strings.EqualsIgnoreCase(t, table))
 				{
 					pairs.Add(new string[] { t, pair.Substring(eq + 1).Trim() });
 				}
@@ -269,7 +269,7 @@ namespace FacebookConnector
 		{
 			foreach (string[] pair in pairs)
 			{
-				if (pair[1] == "*" || Strings.xh(pair[1], column))
+				if (pair[1] == "*" || Strings.EqualsIgnoreCase(pair[1], column))
 				{
 					return true;
 				}
@@ -363,7 +363,7 @@ namespace FacebookConnector
 			for (int i = 0; i < parameters.Size(); i++)
 			{
 				QueryParameter parameter = parameters.Get(i);
-				if (Strings.xh(parameter.GetName().TrimStart('@'), name.TrimStart('@')))
+				if (Strings.EqualsIgnoreCase(parameter.GetName().TrimStart('@'), name.TrimStart('@')))
 				{
 					return parameter;
 				}
@@ -427,7 +427,7 @@ namespace FacebookConnector
 		{
 			lock (running)
 			{
-				return running.FindAll(s => (Strings.IsNullOrEmpty(connectionId) || Strings.xh(s.T, connectionId)) && (Strings.IsNullOrEmpty(id) || Strings.xh(s.c, id))).ToArray();
+				return running.FindAll(s => (Strings.IsNullOrEmpty(connectionId) || Strings.EqualsIgnoreCase(s.T, connectionId)) && (Strings.IsNullOrEmpty(id) || Strings.EqualsIgnoreCase(s.c, id))).ToArray();
 			}
 		}
 	}
@@ -465,7 +465,7 @@ namespace FacebookConnector
 			while (++index < entries.Count)
 			{
 				current = entries[index];
-				if (statement == null || Strings.xh(Field(1), statement.ToString()))
+				if (statement == null || Strings.EqualsIgnoreCase(Field(1), statement.ToString()))
 				{
 					return true;
 				}

@@ -172,7 +172,7 @@ namespace FacebookConnector
 			{
 				foreach (string name in row.GetNames())
 				{
-					if (star < 0 ? Strings.xh(name, pattern) : name.StartsWith(prefix, StringComparison.OrdinalIgnoreCase))
+					if (star < 0 ? Strings.EqualsIgnoreCase(name, pattern) : name.StartsWith(prefix, StringComparison.OrdinalIgnoreCase))
 					{
 						values.y(name.Substring(prefix.Length), row.GetValue(name));
 					}

@@ -21,7 +21,7 @@ namespace FacebookConnector
 			{
 				foreach (TableInfo table in list ?? new TableInfo[0])
 				{
-					if (Strings.xh(table.GetTableName(), tableName))
+					if (Strings.EqualsIgnoreCase(table.GetTableName(), tableName))
 					{
 						return table;
 					}

@@ -242,7 +242,7 @@ namespace FacebookConnector
 			{
 				properties[Strings.NormalizeName(pair.Key)] = pair.Value == null ? null : Convert.ToString(pair.Value, CultureInfo.InvariantCulture);
 			}
-			Properties.UseLocalTime = Strings.xh(GetConnectionProperty("uselocaltime"), "true");
+			Properties.UseLocalTime = Strings.EqualsIgnoreCase(GetConnectionProperty("uselocaltime"), "true");
 			connected = true;
 		}
 
@@ -271,7 +271,7 @@ namespace FacebookConnector
 		/// <summary>The data access chain of the provider, with the metadata tables in front of it.</summary>
 		protected virtual IDataAccess CreateDataAccess()
 		{
-			return new MetadataTablesAccess(this, ConnectorConfiguration.CreateDataAccess(this, Strings.xh(GetConnectionProperty("supportenhancedsql"), "false") ? DataAccessOptions.Default : DataAccessOptions.EnhancedQuery));
+			return new MetadataTablesAccess(this, ConnectorConfiguration.CreateDataAccess(this, Strings.EqualsIgnoreCase(GetConnectionProperty("supportenhancedsql"), "false") ? DataAccessOptions.Default : DataAccessOptions.EnhancedQuery));
 		}
 
 		public override void Open()

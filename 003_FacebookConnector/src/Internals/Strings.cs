@@ -49,12 +49,6 @@ namespace FacebookConnector
 			return value.ToString(CultureInfo.InvariantCulture);
 		}
 
-		/// <summary>Equal without regard to case.</summary>
-		public static bool xh(string a, string b)
-		{
-			return string.Equals(a, b, StringComparison.OrdinalIgnoreCase);
-		}
-
 		/// <summary>A boolean text ("true", "yes", "1"...), or the default when empty.</summary>
 		public static bool xj(string value, bool defaultValue)
 		{
