@@ -18,11 +18,11 @@ namespace FacebookConnector
         {
             LoadAccounts(model, folderInfo);
 
-            string target = folderInfo.wf("target");
+            string target = folderInfo.GetValue("target");
 
             if(Strings.IsNullOrEmpty(target))
             {
-                target = folderInfo.wf("id");
+                target = folderInfo.GetValue("id");
             }
 
             if(!Strings.IsNullOrEmpty(target))
@@ -54,11 +54,11 @@ namespace FacebookConnector
                 return;
             }
 
-            string relationType = metadataFolderInfo.wf("RelationType");
-            string target = metadataFolderInfo.wf("Target");
-            string url = metadataFolderInfo.wf("URL");
-            string fields = metadataFolderInfo.wf("Fields");
-            string limit = metadataFolderInfo.wf("Limit");
+            string relationType = metadataFolderInfo.GetValue("RelationType");
+            string target = metadataFolderInfo.GetValue("Target");
+            string url = metadataFolderInfo.GetValue("URL");
+            string fields = metadataFolderInfo.GetValue("Fields");
+            string limit = metadataFolderInfo.GetValue("Limit");
 
             metadataFolderInfo.hQ("Fields", "username,id,access_token");
             metadataFolderInfo.hQ("RelationType", "accounts");
@@ -74,9 +74,9 @@ namespace FacebookConnector
                 for (int i = 0; i < accounts.Length; i++)
                 {
                     IParameterBag account = accounts[i];
-                    string userName = account.wf("username");
-                    string accessToken = account.wf("access_token");
-                    string id = account.wf("id");
+                    string userName = account.GetValue("username");
+                    string accessToken = account.GetValue("access_token");
+                    string id = account.GetValue("id");
 
                     if(!Strings.IsNullOrEmpty(userName))
                     {
@@ -86,9 +86,9 @@ namespace FacebookConnector
 
                     tokensById.k(id, accessToken);
 
-                    if(!Strings.IsNullOrEmpty(account.wf("Nextpage")))
+                    if(!Strings.IsNullOrEmpty(account.GetValue("Nextpage")))
                     {
-                        nextPage = account.wf("Nextpage");
+                        nextPage = account.GetValue("Nextpage");
                     }
                 }
 

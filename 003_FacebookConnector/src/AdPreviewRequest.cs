@@ -31,7 +31,7 @@ namespace FacebookConnector
 
 		public void CollectResult(IParameterBag response)
 		{
-			String body = response.wf("body");
+			String body = response.GetValue("body");
 			if (!Strings.IsNullOrEmpty(body) && (body.IndexOf("<iframe src=") > -1))
 			{
 				String url;

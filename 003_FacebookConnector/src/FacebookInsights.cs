@@ -79,16 +79,16 @@ namespace FacebookConnector
                 targets = Strings.Lw(Strings.DN(StringHelper.V(paging, paging.IndexOf('=') + 1), true, ','));
             }
             ApplyInputs(Connection, RequestParams, filters, mirorelModel);
-            if (Strings.IsNullOrEmpty(RequestParams.wf("ToDateTime")) && Strings.IsNullOrEmpty(RequestParams.wf("Fromdatetime")))
+            if (Strings.IsNullOrEmpty(RequestParams.GetValue("ToDateTime")) && Strings.IsNullOrEmpty(RequestParams.GetValue("Fromdatetime")))
             {
                 ProviderDateTime now = ProviderDateTime.k();
                 RequestParams.hQ("ToDateTime", "" + now.os());
                 now.j(-30);
                 RequestParams.hQ("Fromdatetime", "" + now.os());
             }
-            if (!Strings.IsNullOrEmpty(RequestParams.wf("insightname")))
+            if (!Strings.IsNullOrEmpty(RequestParams.GetValue("insightname")))
             {
-                RequestParams.hQ("insightname", RequestParams.wf("insightname").ToLower());
+                RequestParams.hQ("insightname", RequestParams.GetValue("insightname").ToLower());
             }
             ItemList<string> insightNames = Batch.GetSupportedFilterValues("insightname");
             if (insightNames.H() > 0)
@@ -200,7 +200,7 @@ namespace FacebookConnector
                 string[] resumeKeys = ResumeParams.iZ();
                 for (int j = 0; j < resumeKeys.Length; j++)
                 {
-                    Context.eB(resumeKeys[j], ResumeParams.wf(resumeKeys[j]));
+                    Context.eB(resumeKeys[j], ResumeParams.GetValue(resumeKeys[j]));
                 }
                 if (!Strings.IsNullOrEmpty(Target))
                 {

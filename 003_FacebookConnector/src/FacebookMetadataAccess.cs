@@ -410,7 +410,7 @@ namespace FacebookConnector {
 																	var connectionPropertyNames = this.connection.ListConnectionPropertyNames();
 																	for (int index = 0; index < propertyTable.x(); index++) {
 																		var row = propertyTable.k(index);
-																		var property = Strings.vH(row.wf("PropertyName"));
+																		var property = Strings.vH(row.GetValue("PropertyName"));
 																		// These three properties never get their live value
 																		// copied in, so their rows keep whatever the built
 																		// table holds.
@@ -641,15 +641,15 @@ namespace FacebookConnector {
 				if (list != null) {
 					foreach (var record in list) {
 						var row = RowFactory.CreateRow();
-						row.hQ("Id", record.wf(Strings.IsNullOrEmpty(idColumn) ? "Id" : idColumn));
+						row.hQ("Id", record.GetValue(Strings.IsNullOrEmpty(idColumn) ? "Id" : idColumn));
 						row.hQ("Batch", batch);
 						row.hQ("Operation", operation);
 						// A message is added only to unsuccessful records that carry an error
 						// message. With a status code, it reads code:message, for example
 						// "400:Invalid parameter". Without a code it is just FAILED.
-						if (!Strings.xj(record.wf("Success"), false)) {
-							var errorMessage = record.wf("ErrorMessage");
-							var errorStatusCode = record.wf("ErrorStatusCode");
+						if (!Strings.xj(record.GetValue("Success"), false)) {
+							var errorMessage = record.GetValue("ErrorMessage");
+							var errorStatusCode = record.GetValue("ErrorStatusCode");
 							if (!Strings.IsNullOrEmpty(errorMessage)) {
 								var message = Strings.IsNullOrEmpty(errorStatusCode) ? "FAILED" : (errorStatusCode + ":" + errorMessage);
 								row.hQ("Message", message);
@@ -1624,7 +1624,7 @@ namespace FacebookConnector {
 			var filtered = new ItemList<ResultRow>();
 
 			foreach (var row in rows) {
-				var cellValue = row.wf(columnName);
+				var cellValue = row.GetValue(columnName);
 				if (cellValue != null) {
 					var matches = false;
 					if (StringHelper.C(comparison, "LIKE")) {

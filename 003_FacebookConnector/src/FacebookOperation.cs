@@ -450,7 +450,7 @@ namespace FacebookConnector {
 		/// Limit unset; e.g. ("posts", 150) sets nothing, ("feed", 40) sets 40.
 		/// </summary>
 		private void SetLimit(string c, int p) {
-			if (Strings.IsNullOrEmpty (this.RequestParams.wf ("limit"))) {
+			if (Strings.IsNullOrEmpty (this.RequestParams.GetValue ("limit"))) {
 				if (!(!c.Equals ("comments") || p > 1000)) {
 					this.RequestParams.hQ ("Limit", p.ToString ());
 				} else if (!(!c.Equals ("adcreatives") || p > 500)) {
@@ -469,7 +469,7 @@ namespace FacebookConnector {
 				ActiveRequest = new EntityGet();
 			}
 			// Only an explicit target other than "me" switches to the owned ad accounts relation.
-			if (!(Strings.IsNullOrEmpty(this.RequestParams.wf("target")) || this.RequestParams.wf("target").Equals("me")))
+			if (!(Strings.IsNullOrEmpty(this.RequestParams.GetValue("target")) || this.RequestParams.GetValue("target").Equals("me")))
 			{
 				this.RequestParams.hQ("relationtype", "owned_ad_accounts");
 			}
@@ -1117,7 +1117,7 @@ namespace FacebookConnector {
 			if (where.ContainsKey ("id[=]"))
 			{
 				ActiveRequest = new EntityGet();
-				string fs =  this.RequestParams.wf ("fields");
+				string fs =  this.RequestParams.GetValue ("fields");
 				if (fs.Contains ("attachment"))
 				{
 					string[] fields =  Strings.Lo(fs, true);

@@ -59,17 +59,17 @@ namespace FacebookConnector
         this.RequestParams.hQ("state", context.wn("State"));
         // The fixed state and callback are used when client_id is the placeholder value or the
         // callback is already the default one.
-        flag = !Strings.EqualsIgnoreCase("YOUR_FACEBOOK_APP_ID", this.RequestParams.wf("client_id")) && !Strings.EqualsIgnoreCase("https://oauth.example/oauth/", this.RequestParams.wf("callback_url"));
+        flag = !Strings.EqualsIgnoreCase("YOUR_FACEBOOK_APP_ID", this.RequestParams.GetValue("client_id")) && !Strings.EqualsIgnoreCase("https://oauth.example/oauth/", this.RequestParams.GetValue("callback_url"));
         if (!flag) {
             this.RequestParams.hQ("state", "http://localhost:33333/");
             this.RequestParams.hQ("callback_url", "https://oauth.example/oauth/");
         }
         // An existing AccessToken is returned directly with the persisted expiry, and the OAuth
         // exchange is skipped.
-        flag = Strings.IsNullOrEmpty(this.RequestParams.wf("AccessToken"));
+        flag = Strings.IsNullOrEmpty(this.RequestParams.GetValue("AccessToken"));
         if (!flag) {
             context.eB("ExpiresIn", Connection.GetConnectionProperty("_persist_oauthexpiresin"));
-            context.eB("oauthaccesstoken", this.RequestParams.wf("AccessToken"));
+            context.eB("oauthaccesstoken", this.RequestParams.GetValue("AccessToken"));
             context.iU();
         } else {
             try {

@@ -41,7 +41,7 @@ namespace FacebookConnector {
         if (rows != null && rows.H() > 0) {
           // A missing or unparsable "autocommit" value reads as true, matching the fallback of
           // true when there are no rows and no inner access.
-          return Strings.xj(rows.RK(0).wf("autocommit"), true);
+          return Strings.xj(rows.RK(0).GetValue("autocommit"), true);
         }
       } else if (InnerDataAccess != null) {
         return InnerDataAccess.GetAutoCommit();
@@ -180,7 +180,7 @@ namespace FacebookConnector {
           using (RecordEnumerator<IParameterBag> enumerator = rows.P()) {
             while (enumerator.MoveNext()) {
               IParameterBag row = enumerator.Current;
-              string catalogName = row.wf("BaseCatalogName");
+              string catalogName = row.GetValue("BaseCatalogName");
               ResultList<string> properties = GetMetadataNameValueList(row, null);
               catalogs.Add(new CatalogInfo(catalogName, properties));
             }
@@ -221,7 +221,7 @@ namespace FacebookConnector {
             while (enumerator.MoveNext()) {
               IParameterBag row = enumerator.Current;
               NameValueTable properties = GetMetadataProperties(row);
-              schemas.Add(new SchemaInfo(row.wf("BaseCatalogName"), row.wf("BaseSchemaName"), properties));
+              schemas.Add(new SchemaInfo(row.GetValue("BaseCatalogName"), row.GetValue("BaseSchemaName"), properties));
             }
           }
         }
@@ -350,25 +350,25 @@ namespace FacebookConnector {
             String schemaName = Connection.GetSchemaName();
 
             if (multipleSchemas || multipleCatalogs) {
-              if(row.wf("BaseCatalogName") != null) {
-                catalogName = row.wf("BaseCatalogName");
+              if(row.GetValue("BaseCatalogName") != null) {
+                catalogName = row.GetValue("BaseCatalogName");
               }
-              if (multipleSchemas && row.wf("BaseSchemaName") != null) {
-                schemaName = row.wf("BaseSchemaName");
+              if (multipleSchemas && row.GetValue("BaseSchemaName") != null) {
+                schemaName = row.GetValue("BaseSchemaName");
               }
             }
             // Overwrites the Table parameter, so a row without TableName inherits the previous
             // row's table name.
-            if(row.wf("TableName") != null) {
-              Table = row.wf("TableName");
+            if(row.GetValue("TableName") != null) {
+              Table = row.GetValue("TableName");
             }
 
-            string columnName = row.wf("ColumnName");
-            string indexName = row.wf("IndexName");
+            string columnName = row.GetValue("ColumnName");
+            string indexName = row.GetValue("IndexName");
             // A missing IndexType defaults to 3.
-            int indexType = Strings.xY(row.wf("IndexType"), 3);
-            bool isKey = Strings.xj(row.wf("IsKey"), false);
-            bool isUnique = Strings.xj(row.wf("IsUnique"), false);
+            int indexType = Strings.xY(row.GetValue("IndexType"), 3);
+            bool isKey = Strings.xj(row.GetValue("IsKey"), false);
+            bool isUnique = Strings.xj(row.GetValue("IsUnique"), false);
 
             // An unnamed index is named after its column, e.g. column "id" gives "id_Index".
             if(Strings.IsNullOrEmpty(indexName)) {
@@ -429,15 +429,15 @@ namespace FacebookConnector {
         using (RecordEnumerator<IParameterBag> enumerator = rows.P()) {
           while (enumerator.MoveNext()) {
             IParameterBag row = enumerator.Current;
-            string catalogName = row.wf("BaseCatalogName");
-            string schemaName = row.wf("BaseSchemaName");
-            string procedureName = row.wf("ProcedureName");
-            string procedureType = row.wf("ProcedureType");
+            string catalogName = row.GetValue("BaseCatalogName");
+            string schemaName = row.GetValue("BaseSchemaName");
+            string procedureName = row.GetValue("ProcedureName");
+            string procedureType = row.GetValue("ProcedureType");
             // A blank type is reported as "PROCEDURE".
             if (Strings.IsNullOrEmpty(procedureType)) {
               procedureType = "PROCEDURE";
             }
-            String description = row.wf("Description");
+            String description = row.GetValue("Description");
             // A null on either side counts as a match, so rows without catalog/schema are never
             // filtered out.
             bool catalogMatches = Catalog == null || catalogName == null ? true : StringHelper.C(Catalog, catalogName);
@@ -499,22 +499,22 @@ namespace FacebookConnector {
         using (RecordEnumerator<IParameterBag> enumerator = rows.P()) {
           while (enumerator.MoveNext()) {
             IParameterBag row = enumerator.Current;
-            string catalogName = row.wf("BaseCatalogName");
-            string schemaName = row.wf("BaseSchemaName");
-            string proc = row.wf("ProcedureName");
+            string catalogName = row.GetValue("BaseCatalogName");
+            string schemaName = row.GetValue("BaseSchemaName");
+            string proc = row.GetValue("ProcedureName");
             // Rows with no procedure name are skipped and take no ordinal.
             if (!Strings.IsNullOrEmpty(proc)) {
-              string parameterName = row.wf("ParameterName");
-              string direction = row.wf("Direction");
-              string dataTypeName = row.wf("DataTypeName");
-              string columnSize = row.wf("ColumnSize");
+              string parameterName = row.GetValue("ParameterName");
+              string direction = row.GetValue("Direction");
+              string dataTypeName = row.GetValue("DataTypeName");
+              string columnSize = row.GetValue("ColumnSize");
               // A blank size is sent as "2000".
               if (Strings.IsNullOrEmpty(columnSize)) {
                 columnSize = "2000";
               }
-              string scale = row.wf("NumericScale");
-              String description = row.wf("Description");
-              bool isReq = Strings.xj(row.wf("IsRequired"), false);
+              string scale = row.GetValue("NumericScale");
+              String description = row.GetValue("Description");
+              bool isReq = Strings.xj(row.GetValue("IsRequired"), false);
               ResultList<string> properties = GetMetadataNameValueList(row, null);
               parameters.Add(ColumnDefinitionFactory.B(GetCatalogOrDefault(catalogName), GetSchemaOrDefault(schemaName), proc, parameterName, direction, isReq, dataTypeName, columnSize, scale, description, ordinal++, properties));
             }
@@ -709,55 +709,55 @@ namespace FacebookConnector {
       bool upperCase = Connection.aY();
       for(int i = 0; i < rows.H(); i++) {
         IParameterBag row = rows.RK(i);
-        string dataType = row.wf("DataTypeName");
+        string dataType = row.GetValue("DataTypeName");
         // DataTypeName falls back to SystemDataType before type resolution.
         if (Strings.IsNullOrEmpty(dataType)) {
-          dataType = row.wf("SystemDataType");
+          dataType = row.GetValue("SystemDataType");
         }
         dataType = ResolveColumnType(dataType);
-        string reference = row.wf("References");
+        string reference = row.GetValue("References");
         bool hasReference = !Strings.IsNullOrEmpty(reference);
 
-        bool isKey = Strings.xj(row.wf("IsKey"), false);
-        bool isReadOnly = Strings.xj(row.wf("IsReadOnly"), false);
-        bool isDbGenerated = Strings.xj(row.wf("IsDBGenerated"), false);
-        bool isAutoIncrement = Strings.xj(row.wf("IsAutoIncrement"), false);
+        bool isKey = Strings.xj(row.GetValue("IsKey"), false);
+        bool isReadOnly = Strings.xj(row.GetValue("IsReadOnly"), false);
+        bool isDbGenerated = Strings.xj(row.GetValue("IsDBGenerated"), false);
+        bool isAutoIncrement = Strings.xj(row.GetValue("IsAutoIncrement"), false);
 
-        string numericScale = row.wf("NumericScale");
+        string numericScale = row.GetValue("NumericScale");
         // Checks NumericScale twice, then decimal_digits, then scale; the first non-null wins.
         if (numericScale == null) {
-          numericScale = row.wf("NumericScale");
+          numericScale = row.GetValue("NumericScale");
         }
         if (numericScale == null) {
-          numericScale = row.wf("decimal_digits");
+          numericScale = row.GetValue("decimal_digits");
         }
         if (numericScale == null) {
-          numericScale = row.wf("scale");
+          numericScale = row.GetValue("scale");
         }
         string numericPrecision = null;
         int typeCode = ColumnDefinitionFactory.W(dataType);
         // Precision is read only for type codes that ColumnDefinitionFactory.E accepts.
         if(ColumnDefinitionFactory.E(typeCode)) {
-          numericPrecision = row.wf("NumericPrecision");
+          numericPrecision = row.GetValue("NumericPrecision");
           if (numericPrecision == null) {
-            numericPrecision = row.wf("precision");
+            numericPrecision = row.GetValue("precision");
           }
         }
         // Returns [size, precision, scale]; the last argument marks key or referencing columns.
-        int[] sizes = ColumnDefinitionFactory.B((IDataConnection)Connection, typeCode, row.wf("ColumnSize"), numericPrecision, numericScale, isKey || hasReference);
+        int[] sizes = ColumnDefinitionFactory.B((IDataConnection)Connection, typeCode, row.GetValue("ColumnSize"), numericPrecision, numericScale, isKey || hasReference);
         int columnSize = sizes[0];
         int columnPrecision = sizes[1];
         int columnScale = sizes[2];
-        string nullable = row.wf("IsNullable");
+        string nullable = row.GetValue("IsNullable");
         if (nullable == null) {
-          nullable = row.wf("is_nullable");
+          nullable = row.GetValue("is_nullable");
         }
         // When nullability is missing, keys default to not nullable and other columns to nullable.
         bool isNullable = Strings.xj(nullable, !isKey);
 
         string tableName;
         if (multipleSchemas || multipleCatalogs) {
-          tableName = row.wf("TableName");
+          tableName = row.GetValue("TableName");
           if (Strings.IsNullOrEmpty(tableName)) {
             tableName = Table;
           }
@@ -767,10 +767,10 @@ namespace FacebookConnector {
         }
 
         // When missing, IsOwnedByDB is IsReadOnly for keys and false otherwise.
-        bool isOwnedByDb = Strings.xj(row.wf("IsOwnedByDB"), isKey ? isReadOnly : false);
-        bool isHidden = Strings.xj(row.wf("IsHidden"), false);
+        bool isOwnedByDb = Strings.xj(row.GetValue("IsOwnedByDB"), isKey ? isReadOnly : false);
+        bool isHidden = Strings.xj(row.GetValue("IsHidden"), false);
         if (!isHidden && normalizeSchema) {
-          string normalized = row.wf("Normalized");
+          string normalized = row.GetValue("Normalized");
           // With Normalizeschema on, a column whose Normalized value is present and not true is
           // treated as hidden.
           if (!(Strings.IsNullOrEmpty(normalized) || Strings.xj(normalized, true))) {
@@ -781,7 +781,7 @@ namespace FacebookConnector {
           continue;
         }
 
-        string columnName = row.wf("ColumnName");
+        string columnName = row.GetValue("ColumnName");
         // This upper-cased name is kept below; the row's ColumnName is reapplied only when
         // upper-casing is off.
         if(upperCase) {
@@ -795,20 +795,20 @@ namespace FacebookConnector {
 
         // Catalog and schema carry over from the previous row when a row omits them.
         if (multipleSchemas || multipleCatalogs) {
-          if(row.wf("BaseCatalogName") != null) {
-            catalogName = row.wf("BaseCatalogName");
+          if(row.GetValue("BaseCatalogName") != null) {
+            catalogName = row.GetValue("BaseCatalogName");
           }
-          if (multipleSchemas && row.wf("BaseSchemaName") != null) {
-            schemaName = row.wf("BaseSchemaName");
+          if (multipleSchemas && row.GetValue("BaseSchemaName") != null) {
+            schemaName = row.GetValue("BaseSchemaName");
           }
         }
         // Reassigning the parameter makes later rows without TableName reuse this table; the
         // EvdeFen.Sql.ColumnInfo below uses Table, not tableName.
-        if(row.wf("TableName") != null) {
-          Table = row.wf("TableName");
+        if(row.GetValue("TableName") != null) {
+          Table = row.GetValue("TableName");
         }
-        if (!upperCase && row.wf("ColumnName") != null) {
-          columnName = row.wf("ColumnName");
+        if (!upperCase && row.GetValue("ColumnName") != null) {
+          columnName = row.GetValue("ColumnName");
         }
 
 
@@ -820,7 +820,7 @@ namespace FacebookConnector {
         }
         
         int nativeType = ColumnDefinitionFactory.d(dataType);
-        string description = row.wf("Description");
+        string description = row.GetValue("Description");
         // Lazy init of the shared exclusion list; concurrent first calls may both build it, which
         // gives the same contents.
         InitExcludedColumns();
@@ -930,22 +930,22 @@ namespace FacebookConnector {
         using (RecordEnumerator<IParameterBag> enumerator = rows.P()) {
           while (enumerator.MoveNext()) {
             IParameterBag row = enumerator.Current;
-            string type = row.wf("TableType");
+            string type = row.GetValue("TableType");
             // With a type filter, rows without a TableType are dropped.
             if (tableTypes != null) {
               if (Strings.IsNullOrEmpty(type) || !Strings.xf(tableTypes, type))
                 continue;
             }
-            string catalogName = row.wf("BaseCatalogName");
-            string schemaName = row.wf("BaseSchemaName");
-            string tableName = row.wf("TableName");
-            string info = row.wf("Description");
-            bool hidden = Strings.xj(row.wf("IsHidden"), false);
+            string catalogName = row.GetValue("BaseCatalogName");
+            string schemaName = row.GetValue("BaseSchemaName");
+            string tableName = row.GetValue("TableName");
+            string info = row.GetValue("Description");
+            bool hidden = Strings.xj(row.GetValue("IsHidden"), false);
             bool catalogMatches = Catalog == null || catalogName == null ? true : StringHelper.C(Catalog, catalogName);
             bool schemaMatches = Schema == null || schemaName == null ? true : StringHelper.C(Schema, schemaName);
 
             if (catalogMatches && schemaMatches) {
-              bool supportGetDeleted = Strings.xj(row.wf("SupportGetDeleted"), true);
+              bool supportGetDeleted = Strings.xj(row.GetValue("SupportGetDeleted"), true);
               if (supportGetDeleted) {
                 string key = Strings.vq(tableName);
                 if(skipGetDeleted.ContainsKey(key)) {
@@ -1015,16 +1015,16 @@ namespace FacebookConnector {
         using (RecordEnumerator<IParameterBag> enumerator = rows.P()) {
           while (enumerator.MoveNext()) {
             IParameterBag row = enumerator.Current;
-            string catalogName = row.wf("BaseCatalogName");
-            string schemaName = row.wf("BaseSchemaName");
-            string tableName = row.wf("TableName");
-            string info = row.wf("Description");
-            bool hidden = Strings.xj(row.wf("IsHidden"), false);
+            string catalogName = row.GetValue("BaseCatalogName");
+            string schemaName = row.GetValue("BaseSchemaName");
+            string tableName = row.GetValue("TableName");
+            string info = row.GetValue("Description");
+            bool hidden = Strings.xj(row.GetValue("IsHidden"), false);
             bool catalogMatches = Catalog == null || catalogName == null ? true : StringHelper.C(Catalog, catalogName);
             bool schemaMatches = Schema == null || schemaName == null ? true : StringHelper.C(Schema, schemaName);
 
             if (catalogMatches && schemaMatches) {
-              bool supportGetDeleted = Strings.xj(row.wf("SupportGetDeleted"), true);
+              bool supportGetDeleted = Strings.xj(row.GetValue("SupportGetDeleted"), true);
               if (supportGetDeleted) {
                 string key = Strings.vq(tableName);
                 if(skipGetDeleted.ContainsKey(key)) {
@@ -1068,7 +1068,7 @@ namespace FacebookConnector {
       if (!forced) {
         // The schema's info:methods must list POST (case-insensitive) for CREATE TABLE.
         IParameterBag row = ParseSchemaFile(scriptName, true).RK(0);
-        String methods = row.wf("info:methods");
+        String methods = row.GetValue("info:methods");
         if (methods == null || !methods.ToLower().Contains("post")) {
           throw MessageFormatter.ti("ExecuteException", "The query cannot be executed: [CREATE TABLE] is not supported.", new object[0]);
         }
@@ -1109,7 +1109,7 @@ namespace FacebookConnector {
 
       if (!forced) {
         IParameterBag row = ParseSchemaFile(scriptName, true).RK(0);
-        String methods = row.wf("info:methods");
+        String methods = row.GetValue("info:methods");
         // DROP requires DELETE in info:methods, unless forced.
         if (methods == null || !methods.ToLower().Contains("delete")) {
           throw MessageFormatter.ti("ExecuteException", "The query cannot be executed: [DROP TABLE] is not supported.", new object[0]);
@@ -1159,7 +1159,7 @@ namespace FacebookConnector {
 
       if (!forced) {
         IParameterBag row = ParseSchemaFile(scriptName, true).RK(0);
-        String methods = row.wf("info:methods");
+        String methods = row.GetValue("info:methods");
         // ALTER requires MERGE in info:methods, unless forced.
         if (methods == null || !methods.ToLower().Contains("merge")) {
           throw MessageFormatter.ti("ExecuteException", "The query cannot be executed: [ALTER TABLE] is not supported.", new object[0]);

@@ -770,7 +770,7 @@ namespace FacebookConnector {
 			while (e.wD()) {
 				string o = (string)e.wf();
 				string p = PersistedSettings.H(o);
-				string r = c.wf(p);
+				string r = c.GetValue(p);
 				if (!(Strings.IsNullOrEmpty(r))) {
 					this.Connection.E(o, r);
 					this.Connection.E(p, r);

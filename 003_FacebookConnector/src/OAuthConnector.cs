@@ -128,8 +128,8 @@ namespace FacebookConnector {
       /// value.
       /// </summary>
       public void CollectOutput(IRequestContext pLstInputs) {
-            requestContext.eB("OAuthAccessToken", pLstInputs.iL().wf("access_token"));
-            requestContext.eB("oauthrefreshtoken", pLstInputs.iL().wf("access_token"));
+            requestContext.eB("OAuthAccessToken", pLstInputs.iL().GetValue("access_token"));
+            requestContext.eB("oauthrefreshtoken", pLstInputs.iL().GetValue("access_token"));
       }
     }
 }

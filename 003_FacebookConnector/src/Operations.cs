@@ -20,7 +20,7 @@ namespace FacebookConnector {
     }
     
     public void TestConnection (IRequestContext b,IParameterBag c){
-			bool i = Strings.IsNullOrEmpty(c.wf("AccessToken"));
+			bool i = Strings.IsNullOrEmpty(c.GetValue("AccessToken"));
 			if ( !i ){
 				
 				try {

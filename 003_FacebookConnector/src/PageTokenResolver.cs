@@ -15,15 +15,15 @@ namespace FacebookConnector
         IParameterBag hqR = hcb.iR("_connection");
         // A token that is already persisted is reused only while AccessTokenHelper.P returns "new"
         // for the connection; in every other case the pages are fetched again.
-        bool flag = Strings.IsNullOrEmpty(hqR.wf("_persist_page_access_token")) || !AccessTokenHelper.P((EvdeFen.Sql.IDataConnection)fvVar).Equals("new");
+        bool flag = Strings.IsNullOrEmpty(hqR.GetValue("_persist_page_access_token")) || !AccessTokenHelper.P((EvdeFen.Sql.IDataConnection)fvVar).Equals("new");
         string str5;
         if (!flag) {
-            str5 = hqR.wf("_persist_page_access_token");
+            str5 = hqR.GetValue("_persist_page_access_token");
         } else {
             string str2 = "";
-            string str3 = parameters.wf("RelationType");
-            string str4 = parameters.wf("Target");
-            string str5_uri = parameters.wf("URL");
+            string str3 = parameters.GetValue("RelationType");
+            string str4 = parameters.GetValue("Target");
+            string str5_uri = parameters.GetValue("URL");
             // RelationType, Target and URL are overwritten for the page search here and put back
             // before returning, so the caller's parameters come out unchanged on success.
             parameters.hQ("RelationType", "accounts");
@@ -37,12 +37,12 @@ namespace FacebookConnector
                 while (num < apiHfRList.Length)
                 {
                     IParameterBag hqR2 = apiHfRList[num];
-                    string str7 = hqR2.wf("name");
+                    string str7 = hqR2.GetValue("name");
                     flag = Strings.IsNullOrEmpty(str7);
                     if (!flag) {
                         str7 = str7.ToLower();
                     }
-                    string str8 = hqR2.wf("id");
+                    string str8 = hqR2.GetValue("id");
                     // toLower is compared with the raw id and with the lower-cased name, so an id
                     // containing upper-case letters never matches.
                     flag = !toLower.Equals(str8) && !toLower.Equals(str7);
@@ -54,13 +54,13 @@ namespace FacebookConnector
                         // Expiry is stored as minutes since 1970-01-01, two hours from now. For
                         // example, 2.0 hours after 00:00 on 1970-01-02 gives 1560.
                         long num2 = (long)TimeSpan.FromTicks(ticks - now.Ticks).TotalMinutes;
-                        str2 = hqR2.wf("access_token");
+                        str2 = hqR2.GetValue("access_token");
                         hqR.hQ("_persist_page_access_token_expires", num2 + "");
                         hqR.hQ("_persist_page_access_token", str2);
                     }
-                    flag = Strings.IsNullOrEmpty(hqR2.wf("Nextpage"));
+                    flag = Strings.IsNullOrEmpty(hqR2.GetValue("Nextpage"));
                     if (!flag) {
-                        str6 = hqR2.wf("Nextpage");
+                        str6 = hqR2.GetValue("Nextpage");
                     }
                     num++;
                 }

@@ -541,7 +541,7 @@ namespace FacebookConnector
 				            TextBuilder keyColumns = new TextBuilder();
 
 				            if( rows.H() > 0) {
-					            String deleteBy = rows.RK(0).wf("DELETEBY");
+					            String deleteBy = rows.RK(0).GetValue("DELETEBY");
 					            if(!Strings.IsNullOrEmpty(deleteBy)) {
 
                                     string[] columnNames = Strings.DN(deleteBy, true, ',');
@@ -685,7 +685,7 @@ namespace FacebookConnector
                 // A first row carrying @affectedrows holds the count rather than data. It is
                 // removed so that it does not appear among the results, and an unparsable value
                 // gives -1.
-                String affectedRows = rows.RK(0).wf("@affectedrows");
+                String affectedRows = rows.RK(0).GetValue("@affectedrows");
                 if ( !Strings.IsNullOrEmpty(affectedRows) ) {
                     affected = Strings.xY(affectedRows, -1);
                     rows.RemoveAt(0);
@@ -720,7 +720,7 @@ namespace FacebookConnector
     				TextBuilder keyColumns = new TextBuilder();
 
     				if( rows.H() > 0) {
-    					String deleteBy = rows.RK(0).wf("DELETEBY");
+    					String deleteBy = rows.RK(0).GetValue("DELETEBY");
     					if(!Strings.IsNullOrEmpty(deleteBy)) {
 
                             string[] columnNames = Strings.DN(deleteBy, true, ',');

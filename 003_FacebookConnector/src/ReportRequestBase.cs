@@ -61,7 +61,7 @@ namespace FacebookConnector
 			SearchTerms = AccessTokenHelper.P(context, Connection);
 			Target = AccessTokenHelper.G(context, Connection);
 
-			Batch.SetEnhancedSqlSupport(Strings.xj(RequestParams.wf("SupportEnhancedSQL"), true));
+			Batch.SetEnhancedSqlSupport(Strings.xj(RequestParams.GetValue("SupportEnhancedSQL"), true));
 			maxRetries = Connection.S("MaximumRequestRetries", maxRetries);
 			retryWaitTime = Connection.S("RetryWaitTime", retryWaitTime);
 		}
@@ -185,15 +185,15 @@ namespace FacebookConnector
 
 				String columnName = Columns.u(index);
 				String fieldName = Columns.mR(index, "other:internalcolumnname");
-				String fieldValue = RequestParams.wf(columnName);
-				if (RequestParams.wf(columnName) != null)
+				String fieldValue = RequestParams.GetValue(columnName);
+				if (RequestParams.GetValue(columnName) != null)
 				{
 					RequestParams.hQ("FieldType#", ColumnDefinitionFactory.N(Columns.z(index)));
 					if (Strings.EqualsIgnoreCase(Columns.j(0), "Posts"))
 					{
 						if ((Strings.EqualsIgnoreCase(columnName, "Link") && Query.GetStatementType() == StatementType.INSERT && Strings.xj(Connection.GetConnectionProperty("UploadLinkedMedia"), false)) && !mediaAttached)
 						{
-							String mediaId = UploadMedia(RequestParams.wf(columnName));
+							String mediaId = UploadMedia(RequestParams.GetValue(columnName));
 							if (!Strings.IsNullOrEmpty(mediaId))
 							{
 								if (Strings.EqualsIgnoreCase(mediaId, "video"))
@@ -206,7 +206,7 @@ namespace FacebookConnector
 									fieldName = "attached_media";
 									fieldValue = "[{\"media_fbid\":\"" + mediaId + "\"}]";
 									mediaAttached = true;
-									if (Strings.IsNullOrEmpty(RequestParams.wf("Target")))
+									if (Strings.IsNullOrEmpty(RequestParams.GetValue("Target")))
 									{
 										RequestParams.hQ("Target", "me");
 									}
@@ -261,7 +261,7 @@ namespace FacebookConnector
 			String id = "";
 			if (results.Length > 0)
 			{
-				id = results[0].wf("Id");
+				id = results[0].GetValue("Id");
 			}
 
 			return id;
@@ -281,8 +281,8 @@ namespace FacebookConnector
 			}
 
 			ProviderDateTime dateParser = new ProviderDateTime();
-			String fromText = Context.wn("fromdatetime") == null ? RequestParams.wf("fromdatetime") : Context.wn("fromdatetime");
-			String toText = Context.wn("todatetime") == null ? RequestParams.wf("todatetime") : Context.wn("todatetime");
+			String fromText = Context.wn("fromdatetime") == null ? RequestParams.GetValue("fromdatetime") : Context.wn("fromdatetime");
+			String toText = Context.wn("todatetime") == null ? RequestParams.GetValue("todatetime") : Context.wn("todatetime");
 			ProviderDateTime fromDate = null, toDate = null;
 			if (!Strings.IsNullOrEmpty(Target))
 			{
@@ -391,7 +391,7 @@ namespace FacebookConnector
 				{
 					for (int keyIndex = 0; keyIndex < resumeKeys.Length; keyIndex++)
 					{
-						Context.eB(resumeKeys[keyIndex], ResumeParams.wf(resumeKeys[keyIndex]));
+						Context.eB(resumeKeys[keyIndex], ResumeParams.GetValue(resumeKeys[keyIndex]));
 					}
 
 				}
@@ -556,10 +556,10 @@ namespace FacebookConnector
 				int timeout = Connection.S("AsyncTimeout", 300);
 				long deadline = now + timeout;
 				ActiveRequest = new EntityGet();
-				String fields = RequestParams.wf("Fields");
-				String fromDateTime = RequestParams.wf("Fromdatetime");
-				String toDateTime = RequestParams.wf("ToDateTime");
-				String extraUrlParameters = RequestParams.wf("ExtraUrlParameters");
+				String fields = RequestParams.GetValue("Fields");
+				String fromDateTime = RequestParams.GetValue("Fromdatetime");
+				String toDateTime = RequestParams.GetValue("ToDateTime");
+				String extraUrlParameters = RequestParams.GetValue("ExtraUrlParameters");
 				RequestParams.hQ("ID", reportRunId);
 				RequestParams.hQ("Fields", null);
 				RequestParams.hQ("Fromdatetime", null);
@@ -607,7 +607,7 @@ namespace FacebookConnector
 
 				}
 
-				String target = RequestParams.wf("Target");
+				String target = RequestParams.GetValue("Target");
 				RequestParams.hQ("Target", reportRunId);
 				RequestParams.hQ("RelationType", "insights");
 				ActiveRequest = new RelationSearch();
@@ -691,7 +691,7 @@ namespace FacebookConnector
 			}
 			else
 			{
-				value = defaults.wf(name + "default");
+				value = defaults.GetValue(name + "default");
 			}
 
 			return value;

@@ -155,25 +155,25 @@ namespace Facebook.Tests
                     Assert.Contains(field, fields);
 
                 IParameterBag row = context.Rows().Single();
-                Assert.Equal("20531316728", row.wf("ID"));
-                Assert.Equal("Example Page", row.wf("Name"));
-                Assert.Equal("Company", row.wf("Category"));
-                Assert.Equal("https://www.facebook.com/example", row.wf("Link"));
-                Assert.Equal("About it", row.wf("About"));
-                Assert.Equal("Described", row.wf("Description"));
-                Assert.Equal("1 Main St", row.wf("LocationStreet"));
-                Assert.Equal("Springfield", row.wf("LocationCity"));
-                Assert.Equal("United States", row.wf("LocationCountry"));
-                Assert.Equal("12345", row.wf("LocationZip"));
-                Assert.Equal("37.48", row.wf("LocationLatitude"));
-                Assert.Equal("555-0100", row.wf("Phone"));
-                Assert.Equal("example.com", row.wf("Website"));
-                Assert.Equal("2004", row.wf("Founded"));
-                Assert.Equal("To connect", row.wf("Mission"));
-                Assert.Equal("1234", row.wf("Likes"));
-                Assert.Equal("56", row.wf("Checkins"));
-                Assert.Equal("78", row.wf("TalkingAboutCount"));
-                Assert.Equal("90", row.wf("WereHereCount"));
+                Assert.Equal("20531316728", row.GetValue("ID"));
+                Assert.Equal("Example Page", row.GetValue("Name"));
+                Assert.Equal("Company", row.GetValue("Category"));
+                Assert.Equal("https://www.facebook.com/example", row.GetValue("Link"));
+                Assert.Equal("About it", row.GetValue("About"));
+                Assert.Equal("Described", row.GetValue("Description"));
+                Assert.Equal("1 Main St", row.GetValue("LocationStreet"));
+                Assert.Equal("Springfield", row.GetValue("LocationCity"));
+                Assert.Equal("United States", row.GetValue("LocationCountry"));
+                Assert.Equal("12345", row.GetValue("LocationZip"));
+                Assert.Equal("37.48", row.GetValue("LocationLatitude"));
+                Assert.Equal("555-0100", row.GetValue("Phone"));
+                Assert.Equal("example.com", row.GetValue("Website"));
+                Assert.Equal("2004", row.GetValue("Founded"));
+                Assert.Equal("To connect", row.GetValue("Mission"));
+                Assert.Equal("1234", row.GetValue("Likes"));
+                Assert.Equal("56", row.GetValue("Checkins"));
+                Assert.Equal("78", row.GetValue("TalkingAboutCount"));
+                Assert.Equal("90", row.GetValue("WereHereCount"));
             }
         }
 
@@ -205,15 +205,15 @@ namespace Facebook.Tests
                 inputs.hQ("ID", "42");
                 AccessTokenHelper.W(context, session, inputs);
 
-                Assert.Equal("token-of-42", inputs.wf("AccessToken"));
+                Assert.Equal("token-of-42", inputs.GetValue("AccessToken"));
                 Assert.Equal(2, server.Requests.Count);
                 Assert.All(server.Requests, r => Assert.StartsWith("/v2.12/me/accounts?", r.Target));
                 Assert.All(server.Requests, r => Assert.Equal("page-token", AccessToken(r)));
                 Assert.Contains("after=P2", server.Requests[1].Target);
                 // The account's inputs are put back for the request that follows.
-                Assert.Equal("42", inputs.wf("ID"));
-                Assert.True(string.IsNullOrEmpty(inputs.wf("RelationType")));
-                Assert.True(string.IsNullOrEmpty(inputs.wf("URL")));
+                Assert.Equal("42", inputs.GetValue("ID"));
+                Assert.True(string.IsNullOrEmpty(inputs.GetValue("RelationType")));
+                Assert.True(string.IsNullOrEmpty(inputs.GetValue("URL")));
             }
         }
 
@@ -228,7 +228,7 @@ namespace Facebook.Tests
                 ResultRow inputs = Inputs(server);
                 Assert.True(AccessTokenHelper.y(session));
                 AccessTokenHelper.x(context, session, inputs);
-                Assert.Equal("token-of-42", inputs.wf("AccessToken"));
+                Assert.Equal("token-of-42", inputs.GetValue("AccessToken"));
                 Assert.Equal("page-token", AccessToken(server.Requests.Single()));
             }
             using (LocalGraphServer server = new LocalGraphServer(answer))

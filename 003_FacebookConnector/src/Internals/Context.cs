@@ -6,12 +6,11 @@ namespace FacebookConnector
 {
 	/// <summary>
 	/// A set of named values, each name holding one or more values (the inputs of an operation, an
-	/// output row): wf and wn read the first value, hJ one by index, iZ counts them, hQ sets the
+	/// output row): GetValue and wn read the first value, hJ one by index, iZ counts them, hQ sets the
 	/// value, mQ sets one by index, wK removes the name, wt gives them all.
 	/// </summary>
 	internal interface IParameterBag
 	{
-		string wf(string name);
 		string wn(string name);
 		string hJ(string name, int index);
 		int iZ(string name);
@@ -34,7 +33,7 @@ namespace FacebookConnector
 		private readonly Dictionary<string, List<string>> values = new Dictionary<string, List<string>>(StringComparer.OrdinalIgnoreCase);
 		private readonly List<string> order = new List<string>();
 
-		public string wf(string name)
+		public string GetValue(string name)
 		{
 			return hJ(name, 0);
 		}
@@ -94,8 +93,7 @@ namespace FacebookConnector
 		}
 
 		public void Set(string name, string value) { hQ(name, value); }
-		public string GetValue(string name) { return wf(name); }
-		public string Get(string name) { return wf(name); }
+		public string Get(string name) { return GetValue(name); }
 		public int GetValueCount(string name) { return iZ(name); }
 
 		/// <summary>The names that match a pattern with * wildcards, in the order they were set.</summary>
@@ -127,8 +125,8 @@ namespace FacebookConnector
 		}
 
 		/// <summary>The value of a name (N); BS the same, null where it is empty and emptyAsNull is set; Br every value; Bz sets one.</summary>
-		public string N(string name) { return wf(name); }
-		public string BS(string name, bool emptyAsNull) { string v = wf(name); return emptyAsNull && v == "" ? null : v; }
+		public string N(string name) { return GetValue(name); }
+		public string BS(string name, bool emptyAsNull) { string v = GetValue(name); return emptyAsNull && v == "" ? null : v; }
 		public ElementList Br(string name, bool unused) { ElementList list = new ElementList(); list.AddRange(ValuesOf(name)); return list; }
 		public void Bz(string name, string value) { hQ(name, value); }
 		/// <summary>Every value of another row copied in (BO); with keep, names this row holds keep their values.</summary>
@@ -200,7 +198,7 @@ namespace FacebookConnector
 
 		public string k(string name)
 		{
-			return values.wf(name);
+			return values.GetValue(name);
 		}
 
 		public string P(string name, int position)
@@ -344,7 +342,7 @@ namespace FacebookConnector
 			objects[name] = value;
 		}
 
-		public string wn(string name) { return inputs.wf(name); }
+		public string wn(string name) { return inputs.GetValue(name); }
 		public int iZ(string name) { return inputs.iZ(name); }
 		public string ew(string name, int index) { return inputs.hJ(name, index); }
 		public IParameterBag iK() { return inputs; }

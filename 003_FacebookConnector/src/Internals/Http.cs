@@ -115,25 +115,25 @@ namespace FacebookConnector
 			HttpWebRequest web = (HttpWebRequest)WebRequest.Create(request.Url);
 			web.Method = method;
 			web.UserAgent = "FacebookConnector";
-			int timeout = Strings.xY(request.Settings.wf("timeout"), 60);
+			int timeout = Strings.xY(request.Settings.GetValue("timeout"), 60);
 			if (timeout > 0)
 			{
 				web.Timeout = timeout * 1000;
 				web.ReadWriteTimeout = timeout * 1000;
 			}
-			string serverCert = request.Settings.wf("sslcert");
+			string serverCert = request.Settings.GetValue("sslcert");
 			if (!Strings.IsNullOrEmpty(serverCert))
 			{
 				// SSLServerCert: only the certificate with this thumbprint is accepted.
 				web.ServerCertificateValidationCallback = (sender, certificate, chain, errors) => certificate != null && string.Equals(new System.Security.Cryptography.X509Certificates.X509Certificate2(certificate).Thumbprint, serverCert.Replace(" ", "").Replace(":", ""), StringComparison.OrdinalIgnoreCase);
 			}
-			string proxyServer = request.Settings.wf("proxy_server");
+			string proxyServer = request.Settings.GetValue("proxy_server");
 			if (!Strings.IsNullOrEmpty(proxyServer))
 			{
-				WebProxy proxy = new WebProxy(proxyServer, Strings.xY(request.Settings.wf("proxy_port"), 80));
-				if (!Strings.IsNullOrEmpty(request.Settings.wf("proxy_user")))
+				WebProxy proxy = new WebProxy(proxyServer, Strings.xY(request.Settings.GetValue("proxy_port"), 80));
+				if (!Strings.IsNullOrEmpty(request.Settings.GetValue("proxy_user")))
 				{
-					proxy.Credentials = new NetworkCredential(request.Settings.wf("proxy_user"), request.Settings.wf("proxy_password"));
+					proxy.Credentials = new NetworkCredential(request.Settings.GetValue("proxy_user"), request.Settings.GetValue("proxy_password"));
 				}
 				web.Proxy = proxy;
 			}

@@ -712,7 +712,7 @@ namespace FacebookConnector
 		public static string wf(this IParameterBag row, int index)
 		{
 			string[] names = row.iZ();
-			return index >= 0 && index < names.Length ? row.wf(names[index]) : null;
+			return index >= 0 && index < names.Length ? row.GetValue(names[index]) : null;
 		}
 	}
 }

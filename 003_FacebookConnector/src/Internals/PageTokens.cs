@@ -33,18 +33,17 @@ namespace FacebookConnector
 			this.connection = connection;
 		}
 
-		public string wf(string name) { return connection.GetConnectionProperty(name); }
-		public string wn(string name) { return wf(name); }
-		public string hJ(string name, int index) { return index == 0 ? wf(name) : null; }
-		public int iZ(string name) { return wf(name) == null ? 0 : 1; }
+		public string GetValue(string name) { return connection.GetConnectionProperty(name); }
+		public string wn(string name) { return GetValue(name); }
+		public string hJ(string name, int index) { return index == 0 ? GetValue(name) : null; }
+		public int iZ(string name) { return GetValue(name) == null ? 0 : 1; }
 		public string[] iZ() { return connection.ListConnectionPropertyNames().ToArray(); }
 		public void hQ(string name, string value) { connection.SetConnectionProperty(name, value); }
 		public void mQ(string name, string value, int index) { hQ(name, value); }
 		public void wK(string name) { hQ(name, null); }
 		public bool wn() { return false; }
 		public void Set(string name, string value) { hQ(name, value); }
-		public string GetValue(string name) { return wf(name); }
-		public string Get(string name) { return wf(name); }
+		public string Get(string name) { return GetValue(name); }
 		public int GetValueCount(string name) { return iZ(name); }
 
 		public Hashtable wt()
@@ -52,7 +51,7 @@ namespace FacebookConnector
 			Hashtable table = new Hashtable(StringComparer.OrdinalIgnoreCase);
 			foreach (string name in iZ())
 			{
-				table[name] = wf(name);
+				table[name] = GetValue(name);
 			}
 			return table;
 		}

@@ -166,10 +166,10 @@ namespace FacebookConnector
 		public override object GetValue(int colIndex, int dataType)
 		{
 			IParameterBag row = rows.RK(index);
-			string text = row.wf(columns[colIndex].GetColumnName());
+			string text = row.GetValue(columns[colIndex].GetColumnName());
 			if (text == null && columns[colIndex].GetColumnAlias() != null)
 			{
-				text = row.wf(columns[colIndex].GetColumnAlias());
+				text = row.GetValue(columns[colIndex].GetColumnAlias());
 			}
 			if (text == null)
 			{
@@ -284,7 +284,7 @@ namespace FacebookConnector
 			{
 				foreach (IParameterBag field in fields)
 				{
-					string name = field.wf("ColumnName") ?? field.wf("Name");
+					string name = field.GetValue("ColumnName") ?? field.GetValue("Name");
 					if (!Strings.IsNullOrEmpty(name))
 					{
 						list.Add(new EvdeFen.Sql.ColumnInfo(name, EvdeFen.Sql.ColumnInfo.DATA_TYPE_VARCHAR, 2000));

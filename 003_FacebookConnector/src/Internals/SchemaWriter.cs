@@ -53,7 +53,7 @@ namespace FacebookConnector
 			text.Append("  <api:info title=\"").Append(Xml(table.GetTableName())).Append("\" description=\"").Append(Xml(table.GetDescription() ?? "")).Append("\"");
 			foreach (string name in attributes.iZ())
 			{
-				text.Append(' ').Append(name).Append("=\"").Append(Xml(attributes.wf(name))).Append('"');
+				text.Append(' ').Append(name).Append("=\"").Append(Xml(attributes.GetValue(name))).Append('"');
 			}
 			text.Append(">\r\n\r\n");
 			foreach (EvdeFen.Sql.ColumnInfo column in columns)

@@ -499,7 +499,7 @@ namespace FacebookConnector
 						if (a.TryGetValue("attr", out value))
 						{
 							string name = value.StartsWith("_input.") ? value.Substring(7) : value;
-							if (Strings.IsNullOrEmpty(input.wf(name)) || !value.StartsWith("_input."))
+							if (Strings.IsNullOrEmpty(input.GetValue(name)) || !value.StartsWith("_input."))
 							{
 								input.hQ(name, a.TryGetValue("value", out value) ? value : "");
 							}
@@ -795,7 +795,7 @@ namespace FacebookConnector
 				foreach (IParameterBag row in pageRows)
 				{
 					// The run's own input comes back on its rows; only a new token is a next page.
-					string token = row.wf("rows@next");
+					string token = row.GetValue("rows@next");
 					if (!Strings.IsNullOrEmpty(token) && token != given)
 					{
 						next = token;

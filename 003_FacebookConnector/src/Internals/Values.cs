@@ -115,7 +115,7 @@ namespace FacebookConnector
 		/// <summary>Sorts the rows by property name (W); rows of one name keep their order.</summary>
 		public void W()
 		{
-			ResultRow[] sorted = System.Linq.Enumerable.ToArray(System.Linq.Enumerable.OrderBy(rows, r => r.wf("Name"), StringComparer.OrdinalIgnoreCase));
+			ResultRow[] sorted = System.Linq.Enumerable.ToArray(System.Linq.Enumerable.OrderBy(rows, r => r.GetValue("Name"), StringComparer.OrdinalIgnoreCase));
 			rows.Clear();
 			rows.AddRange(sorted);
 		}
