@@ -29,7 +29,7 @@ namespace FacebookConnector
             {
                 if (tokensByUserName.ContainsKey(target.ToLower()))
                 {
-                    folderInfo.hQ("AccessToken", tokensByUserName.H(target.ToLower()));
+                    folderInfo.Set("AccessToken", tokensByUserName.H(target.ToLower()));
                 }
                 else
                 {
@@ -40,7 +40,7 @@ namespace FacebookConnector
 
                     if(tokensById.ContainsKey(target))
                     {
-                        folderInfo.hQ("AccessToken", tokensById.H(target));
+                        folderInfo.Set("AccessToken", tokensById.H(target));
                     }
                 }
 
@@ -60,10 +60,10 @@ namespace FacebookConnector
             string fields = metadataFolderInfo.GetValue("Fields");
             string limit = metadataFolderInfo.GetValue("Limit");
 
-            metadataFolderInfo.hQ("Fields", "username,id,access_token");
-            metadataFolderInfo.hQ("RelationType", "accounts");
-            metadataFolderInfo.hQ("Target", "me");
-            metadataFolderInfo.hQ("Limit", "50");
+            metadataFolderInfo.Set("Fields", "username,id,access_token");
+            metadataFolderInfo.Set("RelationType", "accounts");
+            metadataFolderInfo.Set("Target", "me");
+            metadataFolderInfo.Set("Limit", "50");
             cacheExpiry = (long)TimeSpan.FromTicks(DateTime.UtcNow.AddHours(1.0).Ticks - new DateTime(1970, 1, 1).Ticks).TotalMinutes;
 
             bool hasMore = true;
@@ -98,15 +98,15 @@ namespace FacebookConnector
                 }
                 else
                 {
-                    metadataFolderInfo.hQ("URL", nextPage);
+                    metadataFolderInfo.Set("URL", nextPage);
                 }
 
             }
-            metadataFolderInfo.hQ("Fields", fields);
-            metadataFolderInfo.hQ("Target", target);
-            metadataFolderInfo.hQ("RelationType", relationType);
-            metadataFolderInfo.hQ("URL", url);
-            metadataFolderInfo.hQ("Limit", limit);
+            metadataFolderInfo.Set("Fields", fields);
+            metadataFolderInfo.Set("Target", target);
+            metadataFolderInfo.Set("RelationType", relationType);
+            metadataFolderInfo.Set("URL", url);
+            metadataFolderInfo.Set("Limit", limit);
         }
 
         public static string GetCacheState(long minutesOffset)

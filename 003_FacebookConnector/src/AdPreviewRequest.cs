@@ -13,10 +13,10 @@ namespace FacebookConnector
 		public void Execute(IRequestContext context)
 		{
 			Begin(context);
-			RequestParams.hQ("RelationType", "previews");
-			RequestParams.hQ("Target", Context.wn("AdCreativeId"));
+			RequestParams.Set("RelationType", "previews");
+			RequestParams.Set("Target", Context.wn("AdCreativeId"));
 			String extraParameters = "ad_format=" + Context.wn("adformat");
-			RequestParams.hQ("ExtraUrlParameters", extraParameters);
+			RequestParams.Set("ExtraUrlParameters", extraParameters);
 			try
 			{
 				RunRequest(new RelationSearch(), RequestParams, this);

@@ -59,7 +59,7 @@ info     += "\r\n</mirorel:info>";
             string[] attributeNames = context.iK().wa("rsdattr:*");
             for (int index = 0; index < attributeNames.Length; index++) {
                 string attributeName = attributeNames[index];
-                attributes.hQ(attributeName.Substring("rsdattr:".Length), context.wn(attributeName));
+                attributes.Set(attributeName.Substring("rsdattr:".Length), context.wn(attributeName));
             }
             // SimplifyNames defaults to true when the input is absent, matching the description
             // above.

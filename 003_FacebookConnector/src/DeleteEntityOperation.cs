@@ -40,7 +40,7 @@ namespace FacebookConnector
         // Chooses the request type after the base columns are loaded and the inputs have passed
         // validation.
         LoadColumns();
-        this.RequestParams.hQ("ID", Context.wn("Id"));
+        this.RequestParams.Set("ID", Context.wn("Id"));
         try {
             this.RunRequest(ActiveRequest, this.RequestParams, this);
         } catch (ConnectorException ex) {

@@ -23,26 +23,26 @@ namespace FacebookConnector
             if (!Strings.IsNullOrEmpty(mirorelModel.wn("CallbackUrl")))
             {
                 callbackUrl = ReportRequestBase.EnsureTrailingSlash(mirorelModel.wn("CallbackUrl"));
-                RequestParams.hQ("callback_url", callbackUrl);
+                RequestParams.Set("callback_url", callbackUrl);
             }
             if (!Strings.IsNullOrEmpty(mirorelModel.wn("Permissions")))
             {
-                RequestParams.hQ("Scope", mirorelModel.wn("Permissions"));
+                RequestParams.Set("Scope", mirorelModel.wn("Permissions"));
             }
             else if (!Strings.IsNullOrEmpty(Connection.GetConnectionProperty("Permissions")))
             {
-                RequestParams.hQ("Scope", Connection.GetConnectionProperty("Permissions"));
+                RequestParams.Set("Scope", Connection.GetConnectionProperty("Permissions"));
             }
             else if (Strings.IsNullOrEmpty(Connection.GetConnectionProperty("oauthclientid")) && Strings.IsNullOrEmpty(Connection.GetConnectionProperty("oauthclientsecret")))
             {
-                RequestParams.hQ("Scope", "public_profile,email,manage_pages,read_insights,ads_read,business_management");
+                RequestParams.Set("Scope", "public_profile,email,manage_pages,read_insights,ads_read,business_management");
             }
             else
             {
-                RequestParams.hQ("Scope", "user_events,user_birthday,user_photos,user_videos,user_likes,user_hometown,user_location,user_tagged_places,read_insights,manage_pages,ads_read,publish_pages,business_management,instagram_basic,instagram_manage_insights");
+                RequestParams.Set("Scope", "user_events,user_birthday,user_photos,user_videos,user_likes,user_hometown,user_location,user_tagged_places,read_insights,manage_pages,ads_read,publish_pages,business_management,instagram_basic,instagram_manage_insights");
             }
-            RequestParams.hQ("auth_type", mirorelModel.wn("AuthType"));
-            RequestParams.hQ("state", mirorelModel.wn("State"));
+            RequestParams.Set("auth_type", mirorelModel.wn("AuthType"));
+            RequestParams.Set("state", mirorelModel.wn("State"));
             try
             {
                 ((CommandRunner)(object)mirorelModel).eD(new AuthorizationUrl(), RequestParams);

@@ -82,13 +82,13 @@ namespace FacebookConnector
             if (Strings.IsNullOrEmpty(RequestParams.GetValue("ToDateTime")) && Strings.IsNullOrEmpty(RequestParams.GetValue("Fromdatetime")))
             {
                 ProviderDateTime now = ProviderDateTime.k();
-                RequestParams.hQ("ToDateTime", "" + now.os());
+                RequestParams.Set("ToDateTime", "" + now.os());
                 now.j(-30);
-                RequestParams.hQ("Fromdatetime", "" + now.os());
+                RequestParams.Set("Fromdatetime", "" + now.os());
             }
             if (!Strings.IsNullOrEmpty(RequestParams.GetValue("insightname")))
             {
-                RequestParams.hQ("insightname", RequestParams.GetValue("insightname").ToLower());
+                RequestParams.Set("insightname", RequestParams.GetValue("insightname").ToLower());
             }
             ItemList<string> insightNames = Batch.GetSupportedFilterValues("insightname");
             if (insightNames.H() > 0)
@@ -109,7 +109,7 @@ namespace FacebookConnector
                         ((IDisposable)enumerator).Dispose();
                     }
                 }
-                RequestParams.hQ("InsightName", names.ToString());
+                RequestParams.Set("InsightName", names.ToString());
             }
             ActiveRequest = new InsightsConnector();
             try
@@ -149,12 +149,12 @@ namespace FacebookConnector
         {
             string insightName = model.wn("insightname");
             string period = model.wn("period");
-            RequestParams.hQ("InsightName", insightName);
-            RequestParams.hQ("Period", period);
-            RequestParams.hQ("Target", model.wn("target"));
+            RequestParams.Set("InsightName", insightName);
+            RequestParams.Set("Period", period);
+            RequestParams.Set("Target", model.wn("target"));
             if (Strings.EqualsIgnoreCase(insightName, "POST_REACTIONS_BY_TYPE_TOTAL"))
             {
-                RequestParams.hQ("Period", "lifetime");
+                RequestParams.Set("Period", "lifetime");
             }
             KeyCursor cursor = entityData.M();
             while (cursor.wD())
@@ -170,23 +170,23 @@ namespace FacebookConnector
                     {
                         value = value.ToLower();
                     }
-                    RequestParams.hQ(name, value);
+                    RequestParams.Set(name, value);
                 }
                 else if (StringHelper.C(name, "ToDateTime"))
                 {
-                    RequestParams.hQ(name, value);
+                    RequestParams.Set(name, value);
                 }
                 else if (StringHelper.C(name, "Fromdatetime"))
                 {
-                    RequestParams.hQ(name, value);
+                    RequestParams.Set(name, value);
                 }
                 else if (StringHelper.C(name, "endtime") && (op.Equals("<") || op.Equals("<=")))
                 {
-                    RequestParams.hQ("ToDateTime", value);
+                    RequestParams.Set("ToDateTime", value);
                 }
                 else if (StringHelper.C(name, "endtime") && (op.Equals(">") || op.Equals(">=")))
                 {
-                    RequestParams.hQ("Fromdatetime", value);
+                    RequestParams.Set("Fromdatetime", value);
                 }
             }
         }

@@ -421,7 +421,7 @@ namespace FacebookConnector {
 																		// a Value. The others keep the value from the built
 																		// table.
 																		if (connectionPropertyNames.Contains(property)) {
-																			propertyTable.k(index).hQ("Value", this.connection.GetConnectionProperty(property));
+																			propertyTable.k(index).Set("Value", this.connection.GetConnectionProperty(property));
 																		}
 																	}
 																	for (int index = 0; index < connectionPropertyNames.H(); index++) {
@@ -530,10 +530,10 @@ namespace FacebookConnector {
 			if (list != null) {
 				foreach (var catalogInfo in list) {
 					ResultRow row = RowFactory.CreateRow();
-					row.hQ("CatalogName", catalogInfo.GetCatalogName());
+					row.Set("CatalogName", catalogInfo.GetCatalogName());
 					if (customColumns != null) {
 						foreach (var customColumn in customColumns) {
-							row.hQ(customColumn.ColumnName, catalogInfo.GetExtraInfo(customColumn.ExtraInfoKey));
+							row.Set(customColumn.ColumnName, catalogInfo.GetExtraInfo(customColumn.ExtraInfoKey));
 						}
 					}
 					rows.Add(row);
@@ -556,8 +556,8 @@ namespace FacebookConnector {
 			if (list != null) {
 				foreach (var schemaInfo in list) {
 					ResultRow row = RowFactory.CreateRow();
-					row.hQ("CatalogName", schemaInfo.GetCatalogName());
-					row.hQ("SchemaName", schemaInfo.GetSchemaName());
+					row.Set("CatalogName", schemaInfo.GetCatalogName());
+					row.Set("SchemaName", schemaInfo.GetSchemaName());
 					rows.Add(row);
 				}
 			}
@@ -598,14 +598,14 @@ namespace FacebookConnector {
 			for (int index = 0; index < tables.x(); index++) {
 				var row = RowFactory.CreateRow();
 				var tableInfo = tables.T(index);
-				row.hQ("CatalogName", tableInfo.GetCatalogName());
-				row.hQ("SchemaName", tableInfo.GetSchemaName());
-				row.hQ("TableName", tableInfo.GetTableName());
-				row.hQ("TableType", tableInfo.GetTableType());
-				row.hQ("Description", tableInfo.GetRemark());
+				row.Set("CatalogName", tableInfo.GetCatalogName());
+				row.Set("SchemaName", tableInfo.GetSchemaName());
+				row.Set("TableName", tableInfo.GetTableName());
+				row.Set("TableType", tableInfo.GetTableType());
+				row.Set("Description", tableInfo.GetRemark());
 				if (customColumns != null) {
 					foreach (var customColumn in customColumns) {
-						row.hQ(customColumn.ColumnName, tableInfo.GetExtraInfo(customColumn.ExtraInfoKey));
+						row.Set(customColumn.ColumnName, tableInfo.GetExtraInfo(customColumn.ExtraInfoKey));
 					}
 				}
 				result.Add(row);
@@ -641,9 +641,9 @@ namespace FacebookConnector {
 				if (list != null) {
 					foreach (var record in list) {
 						var row = RowFactory.CreateRow();
-						row.hQ("Id", record.GetValue(Strings.IsNullOrEmpty(idColumn) ? "Id" : idColumn));
-						row.hQ("Batch", batch);
-						row.hQ("Operation", operation);
+						row.Set("Id", record.GetValue(Strings.IsNullOrEmpty(idColumn) ? "Id" : idColumn));
+						row.Set("Batch", batch);
+						row.Set("Operation", operation);
 						// A message is added only to unsuccessful records that carry an error
 						// message. With a status code, it reads code:message, for example
 						// "400:Invalid parameter". Without a code it is just FAILED.
@@ -652,7 +652,7 @@ namespace FacebookConnector {
 							var errorStatusCode = record.GetValue("ErrorStatusCode");
 							if (!Strings.IsNullOrEmpty(errorMessage)) {
 								var message = Strings.IsNullOrEmpty(errorStatusCode) ? "FAILED" : (errorStatusCode + ":" + errorMessage);
-								row.hQ("Message", message);
+								row.Set("Message", message);
 							}
 						}
 						result.Add(row);
@@ -683,10 +683,10 @@ namespace FacebookConnector {
 							var row = RowFactory.CreateRow();
 
 							if (idIndex > -1) {
-								row.hQ("Id", (String)resultSet.GetValue(idIndex, 16));
+								row.Set("Id", (String)resultSet.GetValue(idIndex, 16));
 							}
-							row.hQ("Batch", batch);
-							row.hQ("Operation", operation);
+							row.Set("Batch", batch);
+							row.Set("Operation", operation);
 							// Success is read as a boolean and the error fields as strings. The 3
 							// and 16 are the type codes passed to GetValue.
 							if (!(bool)resultSet.GetValue(successIndex, 3)) {
@@ -695,7 +695,7 @@ namespace FacebookConnector {
 
 								if (!Strings.IsNullOrEmpty(errorMessage)) {
 									var message = Strings.IsNullOrEmpty(errorStatusCode) ? "FAILED" : (errorStatusCode + ":" + errorMessage);
-									row.hQ("Message", message);
+									row.Set("Message", message);
 								}
 							}
 							result.Add(row);
@@ -732,16 +732,16 @@ namespace FacebookConnector {
 			for (int index = 0; index < indexes.x(); index++) {
 				var indexInfo = indexes.H(index);
 				var row = RowFactory.CreateRow();
-				row.hQ("CatalogName", indexInfo.GetCatalogName());
-				row.hQ("SchemaName", indexInfo.GetSchemaName());
-				row.hQ("TableName", indexInfo.GetTableName());
-				row.hQ("IndexName", indexInfo.GetIndexName());
-				row.hQ("ColumnName", indexInfo.GetColumnName());
-				row.hQ("IsUnique", indexInfo.GetIsUnique() + "");
-				row.hQ("IsPrimary", indexInfo.GetIsprimary() + "");
-				row.hQ("Type", indexInfo.GetType() + "");
-				row.hQ("SortOrder", indexInfo.GetSortOrder());
-				row.hQ("Ordinal_Position", indexInfo.GetOrdinal() + "");
+				row.Set("CatalogName", indexInfo.GetCatalogName());
+				row.Set("SchemaName", indexInfo.GetSchemaName());
+				row.Set("TableName", indexInfo.GetTableName());
+				row.Set("IndexName", indexInfo.GetIndexName());
+				row.Set("ColumnName", indexInfo.GetColumnName());
+				row.Set("IsUnique", indexInfo.GetIsUnique() + "");
+				row.Set("IsPrimary", indexInfo.GetIsprimary() + "");
+				row.Set("Type", indexInfo.GetType() + "");
+				row.Set("SortOrder", indexInfo.GetSortOrder());
+				row.Set("Ordinal_Position", indexInfo.GetOrdinal() + "");
 				result.Add(row);
 			}
 			return result;
@@ -762,15 +762,15 @@ namespace FacebookConnector {
 			for (int index = 0; index < views.x(); index++) {
 				var row = RowFactory.CreateRow();
 				var tableInfo = views.T(index);
-				row.hQ("CatalogName", tableInfo.GetCatalogName());
-				row.hQ("SchemaName", tableInfo.GetSchemaName());
-				row.hQ("TableName", tableInfo.GetTableName());
-				row.hQ("TableType", tableInfo.GetTableType());
-				row.hQ("Description", tableInfo.GetRemark());
-				row.hQ("IsUpdateable", FacebookMetadataAccess.GetIsUpdateable(tableInfo, "VIEW"));
+				row.Set("CatalogName", tableInfo.GetCatalogName());
+				row.Set("SchemaName", tableInfo.GetSchemaName());
+				row.Set("TableName", tableInfo.GetTableName());
+				row.Set("TableType", tableInfo.GetTableType());
+				row.Set("Description", tableInfo.GetRemark());
+				row.Set("IsUpdateable", FacebookMetadataAccess.GetIsUpdateable(tableInfo, "VIEW"));
 				if (customColumns != null) {
 					foreach (var customColumn in customColumns) {
-						row.hQ(customColumn.ColumnName, tableInfo.GetExtraInfo(customColumn.ExtraInfoKey));
+						row.Set(customColumn.ColumnName, tableInfo.GetExtraInfo(customColumn.ExtraInfoKey));
 					}
 				}
 				result.Add(row);
@@ -902,12 +902,12 @@ namespace FacebookConnector {
 				if (columnName != null && !Strings.EqualsIgnoreCase(columnName, columns.u(index))) {
 					continue;
 				}
-				row.hQ("CatalogName", columnInfo.GetCatalogName());
-				row.hQ("SchemaName", columnInfo.GetSchemaName());
-				row.hQ("TableName", columnInfo.GetTableName());
-				row.hQ("ColumnName", columnInfo.GetColumnName());
+				row.Set("CatalogName", columnInfo.GetCatalogName());
+				row.Set("SchemaName", columnInfo.GetSchemaName());
+				row.Set("TableName", columnInfo.GetTableName());
+				row.Set("ColumnName", columnInfo.GetColumnName());
 				int dataType = columnInfo.GetDataType();
-				row.hQ("DataType", dataType.ToString());
+				row.Set("DataType", dataType.ToString());
 				String dataTypeName = null;
 				if (this.dataTypeExtension != null) {
 					dataTypeName = this.dataTypeExtension.GetDataTypeName(columnInfo);
@@ -915,43 +915,43 @@ namespace FacebookConnector {
 				if (Strings.IsNullOrEmpty(dataTypeName)) {
 					dataTypeName = DataTypeNameMap.u(dataType);
 				}
-				row.hQ("DataTypeName", dataTypeName);
+				row.Set("DataTypeName", dataTypeName);
 				// Length, NumericScale and NumericPrecision are left unset when the value is -1,
 				// so they read as null rather than -1.
 				if (columnInfo.GetColumnSize() > -1) {
-					row.hQ("Length", columnInfo.GetColumnSize() + "");
+					row.Set("Length", columnInfo.GetColumnSize() + "");
 				}
 				if (columnInfo.GetScale() > -1) {
-					row.hQ("NumericScale", columnInfo.GetScale() + "");
+					row.Set("NumericScale", columnInfo.GetScale() + "");
 				}
-				row.hQ("IsNullable", columnInfo.GetIsNullable() + "");
-				row.hQ("Description", columnInfo.GetDescription());
-				row.hQ("Ordinal", columnInfo.GetOrdinal() + "");
-				row.hQ("IsAutoIncrement", columnInfo.GetIsAutoIncrement() + "");
-				row.hQ("IsGeneratedColumn", columnInfo.GetIsDbGenerated() + "");
-				row.hQ("IsOwnedByDb", columnInfo.GetIsOwnedByDB() + "");
-				row.hQ("IsReadOnly", columnInfo.GetIsReadonly() + "");
-				row.hQ("IsKey", columnInfo.GetIsKey() + "");
+				row.Set("IsNullable", columnInfo.GetIsNullable() + "");
+				row.Set("Description", columnInfo.GetDescription());
+				row.Set("Ordinal", columnInfo.GetOrdinal() + "");
+				row.Set("IsAutoIncrement", columnInfo.GetIsAutoIncrement() + "");
+				row.Set("IsGeneratedColumn", columnInfo.GetIsDbGenerated() + "");
+				row.Set("IsOwnedByDb", columnInfo.GetIsOwnedByDB() + "");
+				row.Set("IsReadOnly", columnInfo.GetIsReadonly() + "");
+				row.Set("IsKey", columnInfo.GetIsKey() + "");
 				if (columnInfo.GetIsKey()) {
-					row.hQ("PrimaryKeyName", columnInfo.GetExtraInfo("PrimaryKeyName"));
+					row.Set("PrimaryKeyName", columnInfo.GetExtraInfo("PrimaryKeyName"));
 				}
 				bool isArray = Strings.xj(columnInfo.GetExtraInfo("IsArray"), false);
-				row.hQ("IsArray", (!isArray) ? "false" : "true");
-				row.hQ("IsPseudoColumn", (!isPseudoColumn) ? "false" : "true");
+				row.Set("IsArray", (!isArray) ? "false" : "true");
+				row.Set("IsPseudoColumn", (!isPseudoColumn) ? "false" : "true");
 				if (columnInfo.GetPrecision() > -1) {
-					row.hQ("NumericPrecision", columnInfo.GetPrecision() + "");
+					row.Set("NumericPrecision", columnInfo.GetPrecision() + "");
 				}
 				if (customColumns != null) {
 					foreach (var customColumn in customColumns) {
-						row.hQ(customColumn.ColumnName, columnInfo.GetExtraInfo(customColumn.ExtraInfoKey));
+						row.Set(customColumn.ColumnName, columnInfo.GetExtraInfo(customColumn.ExtraInfoKey));
 					}
 				}
-				row.hQ("IsHidden", columnInfo.GetIsHidden() + "");
+				row.Set("IsHidden", columnInfo.GetIsHidden() + "");
 				// In key-only mode the flags are overwritten last, so every returned row reads
 				// IsKey true and IsForeignKey false.
 				if (option == 3) {
-					row.hQ("IsKey", "true");
-					row.hQ("IsForeignKey", "false");
+					row.Set("IsKey", "true");
+					row.Set("IsForeignKey", "false");
 				}
 				result.Add(row);
 			}
@@ -1032,11 +1032,11 @@ namespace FacebookConnector {
 			for (int index = 0; index < procedures.x(); index++) {
 				var row = RowFactory.CreateRow();
 				var spInfo = procedures.V(index);
-				row.hQ("CatalogName", spInfo.GetCatalogName());
-				row.hQ("SchemaName", spInfo.GetSchemaName());
-				row.hQ("ProcedureName", spInfo.GetProcedureName());
-				row.hQ("Description", spInfo.GetDescription());
-				row.hQ("ProcedureType", spInfo.GetProcedureType());
+				row.Set("CatalogName", spInfo.GetCatalogName());
+				row.Set("SchemaName", spInfo.GetSchemaName());
+				row.Set("ProcedureName", spInfo.GetProcedureName());
+				row.Set("Description", spInfo.GetDescription());
+				row.Set("ProcedureType", spInfo.GetProcedureType());
 				result.Add(row);
 			}
 			return result;
@@ -1063,22 +1063,22 @@ namespace FacebookConnector {
 			for (int index = 0; index < procedureParameters.x(); index++) {
 				var row = RowFactory.CreateRow();
 				var spParameterInfo = procedureParameters.G(index);
-				row.hQ("CatalogName", spParameterInfo.GetCatalogName());
-				row.hQ("SchemaName", spParameterInfo.GetSchemaName());
-				row.hQ("ProcedureName", spParameterInfo.GetProcedureName());
-				row.hQ("ColumnName", spParameterInfo.GetParameterName());
-				row.hQ("Direction", spParameterInfo.GetParamType() + "");
-				row.hQ("DataType", spParameterInfo.GetDataType() + "");
-				row.hQ("DataTypeName", spParameterInfo.GetDataTypeName());
-				row.hQ("NumericPrecision", spParameterInfo.GetPrecision() + "");
-				row.hQ("Length", spParameterInfo.GetColumnSize() + "");
-				row.hQ("NumbericScale", spParameterInfo.GetScale() + "");
-				row.hQ("IsNullable", spParameterInfo.GetIsNullable() + "");
-				row.hQ("IsRequired", spParameterInfo.GetIsRequired() + "");
+				row.Set("CatalogName", spParameterInfo.GetCatalogName());
+				row.Set("SchemaName", spParameterInfo.GetSchemaName());
+				row.Set("ProcedureName", spParameterInfo.GetProcedureName());
+				row.Set("ColumnName", spParameterInfo.GetParameterName());
+				row.Set("Direction", spParameterInfo.GetParamType() + "");
+				row.Set("DataType", spParameterInfo.GetDataType() + "");
+				row.Set("DataTypeName", spParameterInfo.GetDataTypeName());
+				row.Set("NumericPrecision", spParameterInfo.GetPrecision() + "");
+				row.Set("Length", spParameterInfo.GetColumnSize() + "");
+				row.Set("NumbericScale", spParameterInfo.GetScale() + "");
+				row.Set("IsNullable", spParameterInfo.GetIsNullable() + "");
+				row.Set("IsRequired", spParameterInfo.GetIsRequired() + "");
 				bool isArray = Strings.xj(spParameterInfo.GetExtraInfo("IsArray"), false);
-				row.hQ("IsArray", (!isArray) ? "false" : "true");
-				row.hQ("Description", spParameterInfo.GetDescription());
-				row.hQ("Ordinal", spParameterInfo.GetOrdinal() + "");
+				row.Set("IsArray", (!isArray) ? "false" : "true");
+				row.Set("Description", spParameterInfo.GetDescription());
+				row.Set("Ordinal", spParameterInfo.GetOrdinal() + "");
 				result.Add(row);
 			}
 			return result;
@@ -1110,23 +1110,23 @@ namespace FacebookConnector {
 			replicateInfo.C(statement);
 			while (replicateInfo.b()) {
 				var row = RowFactory.CreateRow();
-				row.hQ("ReplicateId", replicateInfo.LL());
-				row.hQ("Query", replicateInfo.G());
-				row.hQ("Source", replicateInfo.F());
-				row.hQ("Destination", replicateInfo.V());
-				row.hQ("Other", replicateInfo.Lb());
+				row.Set("ReplicateId", replicateInfo.LL());
+				row.Set("Query", replicateInfo.G());
+				row.Set("Source", replicateInfo.F());
+				row.Set("Destination", replicateInfo.V());
+				row.Set("Other", replicateInfo.Lb());
 				if (replicateInfo.H() != null) {
-					row.hQ("LastModTime", replicateInfo.H().id("yyyy-MM-dd'T'HH:mm:ssZ"));
+					row.Set("LastModTime", replicateInfo.H().id("yyyy-MM-dd'T'HH:mm:ssZ"));
 				}
 				if (replicateInfo.q() != null) {
-					row.hQ("LastRunTime", replicateInfo.q().id("yyyy-MM-dd'T'HH:mm:ssZ"));
+					row.Set("LastRunTime", replicateInfo.q().id("yyyy-MM-dd'T'HH:mm:ssZ"));
 				}
-				row.hQ("AffectedRows", replicateInfo.T() + "");
+				row.Set("AffectedRows", replicateInfo.T() + "");
 				if (replicateInfo.N() != null) {
-					row.hQ("Info", replicateInfo.N());
+					row.Set("Info", replicateInfo.N());
 				}
 				if (replicateInfo.W() != null) {
-					row.hQ("Status", replicateInfo.W());
+					row.Set("Status", replicateInfo.W());
 				}
 				result.Add(row);
 			}
@@ -1138,12 +1138,12 @@ namespace FacebookConnector {
 		/// </summary>
 		private static ResultRow CreateQueryStatsRow(ReplicateStatus status) {
 			var row = RowFactory.CreateRow();
-			row.hQ("Id", status.c);
-			row.hQ("ConnectionId", status.T);
-			row.hQ("Sql", status.s);
-			row.hQ("IsRunning", (!status.g) ? "false" : "true");
-			row.hQ("StartTime", (status.y != null) ? status.y.id("yyyy-MM-dd HH:mm:ss") : null);
-			row.hQ("AffectedRows", status.j + "");
+			row.Set("Id", status.c);
+			row.Set("ConnectionId", status.T);
+			row.Set("Sql", status.s);
+			row.Set("IsRunning", (!status.g) ? "false" : "true");
+			row.Set("StartTime", (status.y != null) ? status.y.id("yyyy-MM-dd HH:mm:ss") : null);
+			row.Set("AffectedRows", status.j + "");
 			return row;
 		}
 		/// <summary>
@@ -1579,21 +1579,21 @@ namespace FacebookConnector {
 			var rows = new ItemList<ResultRow>();
 			foreach (var foreignKeyInfo in list) {
 				var row = RowFactory.CreateRow();
-				row.hQ("CatalogName", foreignKeyInfo.GetFkCatalogName());
-				row.hQ("SchemaName", foreignKeyInfo.GetFkSchemaName());
-				row.hQ("TableName", foreignKeyInfo.GetFkTableName());
-				row.hQ("ColumnName", foreignKeyInfo.GetFkColumnName());
-				row.hQ("IsKey", "false");
-				row.hQ("IsForeignKey", "true");
-				row.hQ("PrimaryKeyName", foreignKeyInfo.GetPkName());
-				row.hQ("ForeignKeyName", foreignKeyInfo.GetFkName());
+				row.Set("CatalogName", foreignKeyInfo.GetFkCatalogName());
+				row.Set("SchemaName", foreignKeyInfo.GetFkSchemaName());
+				row.Set("TableName", foreignKeyInfo.GetFkTableName());
+				row.Set("ColumnName", foreignKeyInfo.GetFkColumnName());
+				row.Set("IsKey", "false");
+				row.Set("IsForeignKey", "true");
+				row.Set("PrimaryKeyName", foreignKeyInfo.GetPkName());
+				row.Set("ForeignKeyName", foreignKeyInfo.GetFkName());
 				var pkCatalogName = foreignKeyInfo.GetPkCatalogName();
-				row.hQ("ReferencedCatalogName", (pkCatalogName != null) ? pkCatalogName : this.connection.GetCatalogName());
+				row.Set("ReferencedCatalogName", (pkCatalogName != null) ? pkCatalogName : this.connection.GetCatalogName());
 				var pkSchemaName = foreignKeyInfo.GetPkSchemaName();
-				row.hQ("ReferencedSchemaName", (pkSchemaName != null) ? pkSchemaName : this.connection.GetSchemaName());
-				row.hQ("ReferencedTableName", foreignKeyInfo.GetPkTableName());
-				row.hQ("ReferencedColumnName", foreignKeyInfo.GetPkColumnName());
-				row.hQ("ForeignKeyType", foreignKeyType);
+				row.Set("ReferencedSchemaName", (pkSchemaName != null) ? pkSchemaName : this.connection.GetSchemaName());
+				row.Set("ReferencedTableName", foreignKeyInfo.GetPkTableName());
+				row.Set("ReferencedColumnName", foreignKeyInfo.GetPkColumnName());
+				row.Set("ForeignKeyType", foreignKeyType);
 				rows.Add(row);
 			}
 			return rows;
@@ -1602,15 +1602,15 @@ namespace FacebookConnector {
 			var rows = new ItemList<ResultRow>();
 			foreach (var columnInformation in list) {
 				var row = RowFactory.CreateRow();
-				row.hQ("CatalogName", columnInformation.GetCatalogName());
-				row.hQ("SchemaName", columnInformation.GetSchemaName());
-				row.hQ("TableName", columnInformation.GetTableName());
-				row.hQ("ColumnName", columnInformation.GetColumnName());
-				row.hQ("IsKey", "true");
-				row.hQ("IsForeignKey", "false");
+				row.Set("CatalogName", columnInformation.GetCatalogName());
+				row.Set("SchemaName", columnInformation.GetSchemaName());
+				row.Set("TableName", columnInformation.GetTableName());
+				row.Set("ColumnName", columnInformation.GetColumnName());
+				row.Set("IsKey", "true");
+				row.Set("IsForeignKey", "false");
 				string primaryKeyName = columnInformation.GetExtraInfo("PrimaryKeyName");
 				if (!Strings.IsNullOrEmpty(primaryKeyName)) {
-					row.hQ("PrimaryKeyName", primaryKeyName);
+					row.Set("PrimaryKeyName", primaryKeyName);
 				}
 				rows.Add(row);
 			}
@@ -1677,16 +1677,16 @@ namespace FacebookConnector {
 		private ItemList<ResultRow> ListInformation() {
 			ItemList<ResultRow> result = new ItemList<ResultRow>();
 			var row = RowFactory.CreateRow();
-			row.hQ("Product", ProviderSettings.GetDefaultValue("Product"));
-			row.hQ("Version", ProviderSettings.GetDefaultValue("Version"));
-			row.hQ("Datasource", ProviderSettings.GetDefaultValue("Datasource"));
-			row.hQ("NodeId", ProviderSettings.GetDefaultValue("NodeId"));
-			row.hQ("HelpURL", ProviderSettings.GetDefaultValue("HelpURL"));
-			row.hQ("License", ProviderSettings.GetDefaultValue("License"));
-			row.hQ("Location", ProviderSettings.GetDefaultValue("Location"));
-			row.hQ("Environment", ProviderSettings.GetDefaultValue("Environment"));
-			row.hQ("DataSyncVersion", ProviderSettings.GetDefaultValue("DataSyncVersion"));
-			row.hQ("DataSyncCategory", ProviderSettings.GetDefaultValue("DataSyncCategory"));
+			row.Set("Product", ProviderSettings.GetDefaultValue("Product"));
+			row.Set("Version", ProviderSettings.GetDefaultValue("Version"));
+			row.Set("Datasource", ProviderSettings.GetDefaultValue("Datasource"));
+			row.Set("NodeId", ProviderSettings.GetDefaultValue("NodeId"));
+			row.Set("HelpURL", ProviderSettings.GetDefaultValue("HelpURL"));
+			row.Set("License", ProviderSettings.GetDefaultValue("License"));
+			row.Set("Location", ProviderSettings.GetDefaultValue("Location"));
+			row.Set("Environment", ProviderSettings.GetDefaultValue("Environment"));
+			row.Set("DataSyncVersion", ProviderSettings.GetDefaultValue("DataSyncVersion"));
+			row.Set("DataSyncCategory", ProviderSettings.GetDefaultValue("DataSyncCategory"));
 			result.Add(row);
 			return result;
 		}
@@ -1876,15 +1876,15 @@ namespace FacebookConnector {
 		}
 		private static ResultRow CreateSqlInfoRow(String name, String value) {
 			var row = RowFactory.CreateRow();
-			row.hQ("NAME", name);
-			row.hQ("VALUE", value);
+			row.Set("NAME", name);
+			row.Set("VALUE", value);
 
 			return row;
 		}
 		private static ResultRow CreateOptionRow(string name, string value) {
 			var row = RowFactory.CreateRow();
-			row.hQ("Name", name);
-			row.hQ("Value", value);
+			row.Set("Name", name);
+			row.Set("Value", value);
 
 			return row;
 		}

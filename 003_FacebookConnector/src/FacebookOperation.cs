@@ -38,7 +38,7 @@ namespace FacebookConnector {
 			}
 			if (!(Strings.IsNullOrEmpty(context.wn("defaultid"))))
 			{
-				this.RequestParams.hQ("ID", context.wn("defaultid"));
+				this.RequestParams.Set("ID", context.wn("defaultid"));
 			}
 
 			ResumeParams = Context.iX();
@@ -75,7 +75,7 @@ namespace FacebookConnector {
 
 			if (!(Strings.IsNullOrEmpty(context.wn("offset"))))
 			{
-				this.RequestParams.hQ("Offset", context.wn("offset"));
+				this.RequestParams.Set("Offset", context.wn("offset"));
 			}
 
 			// The row limit becomes the page limit only when there is no criteria or enhanced SQL
@@ -148,7 +148,7 @@ namespace FacebookConnector {
 					// Everything after the first '=' is split on commas into the target list.
 					targets = Strings.Lw(Strings.DN(StringHelper.V(_nn,_nn.IndexOf('=')+1),true,','));
 				} else {
-					d.hQ("URL",Strings.Lp(_nn,"|")[0]);
+					d.Set("URL",Strings.Lp(_nn,"|")[0]);
 				}
 
 				retVal = true;
@@ -192,7 +192,7 @@ namespace FacebookConnector {
 			    } else {
 					string v = ReportRequestBase.ToColumnKey(ReportRequestBase.GetOptionValue(key, p, h.iK()));
 			        subrepeatpath = subrepeatpath.Replace ("col." + key, v);
-			        q.hQ ("SubRepeatPath", subrepeatpath);
+			        q.Set ("SubRepeatPath", subrepeatpath);
 				}
 			}
 		}
@@ -250,11 +250,11 @@ namespace FacebookConnector {
 						prefix = "ToDateTime";
 					}
 
-					this.RequestParams.hQ(prefix, v);
+					this.RequestParams.Set(prefix, v);
 				} else if (col.Equals("id") && op.Equals("="))
 				{
 
-					this.RequestParams.hQ("ID", v);
+					this.RequestParams.Set("ID", v);
 				} else if (col.Equals("target") && op.Equals("="))
 				{
 					Target = v;
@@ -263,26 +263,26 @@ namespace FacebookConnector {
 
 			// The field list is built after the filter loop and is needed later by PreparePosts,
 			// which edits it.
-			this.RequestParams.hQ("Fields", Batch.BuildFieldList(Query.GetStatement(), Columns, where, Context.iK()));
+			this.RequestParams.Set("Fields", Batch.BuildFieldList(Query.GetStatement(), Columns, where, Context.iK()));
 			return where;
 		}
 
 		private void SetAggregateParameters() {
 			IParameterBag request =  Context.iX();
-			request.hQ ("query:table", Query.GetStatement ().GetTableName ());
-			request.hQ ("connectionobject", Connection.GetConnectionProperty("connectionobject"));
+			request.Set ("query:table", Query.GetStatement ().GetTableName ());
+			request.Set ("connectionobject", Connection.GetConnectionProperty("connectionobject"));
 		    for (int i = 0; i < Columns.x (); i++) {
 			    // Only columns that carry an aggregate xpath add a pair; the '#' names add one
 			    // entry per column, with path and name kept side by side.
 			    if (!(Strings.IsNullOrEmpty (Columns.mR (i, "other:aggregatexpath")))) {
-				    this.RequestParams.hQ ("RelativeAggregateXPaths#", Columns.mR (i, "other:aggregatexpath"));
-				    this.RequestParams.hQ ("RelativeAggregateXPathName#", Columns.mR (i, "other:internalcolumnname"));
+				    this.RequestParams.Set ("RelativeAggregateXPaths#", Columns.mR (i, "other:aggregatexpath"));
+				    this.RequestParams.Set ("RelativeAggregateXPathName#", Columns.mR (i, "other:internalcolumnname"));
 			    }
 		    }
 		}
 		private void SetTargetAndFormat() {
 			if (!(Strings.IsNullOrEmpty (Target))) {
-				this.RequestParams.hQ ("Target", Target);
+				this.RequestParams.Set ("Target", Target);
 			}
 
 			// Defaults to "xml" when AggregateFormat is not set; a set value is lower-cased.
@@ -290,7 +290,7 @@ namespace FacebookConnector {
 			if (!(Strings.IsNullOrEmpty (Connection.GetConnectionProperty ("AggregateFormat")))) {
 				af = Connection.GetConnectionProperty ("AggregateFormat").ToLower ();
 			}
-			this.RequestParams.hQ ("AggregateFormat", af);
+			this.RequestParams.Set ("AggregateFormat", af);
 		}
 
 		/// <summary>
@@ -452,13 +452,13 @@ namespace FacebookConnector {
 		private void SetLimit(string c, int p) {
 			if (Strings.IsNullOrEmpty (this.RequestParams.GetValue ("limit"))) {
 				if (!(!c.Equals ("comments") || p > 1000)) {
-					this.RequestParams.hQ ("Limit", p.ToString ());
+					this.RequestParams.Set ("Limit", p.ToString ());
 				} else if (!(!c.Equals ("adcreatives") || p > 500)) {
-					this.RequestParams.hQ ("Limit", p.ToString ());
+					this.RequestParams.Set ("Limit", p.ToString ());
 				} else if (!(!c.Equals ("posts") || p > 100)) {
-					this.RequestParams.hQ ("Limit", p.ToString ());
+					this.RequestParams.Set ("Limit", p.ToString ());
 				} else if (!(p > 50)) {
-					this.RequestParams.hQ ("Limit", p.ToString ());
+					this.RequestParams.Set ("Limit", p.ToString ());
 				}
 			}
 		}
@@ -471,7 +471,7 @@ namespace FacebookConnector {
 			// Only an explicit target other than "me" switches to the owned ad accounts relation.
 			if (!(Strings.IsNullOrEmpty(this.RequestParams.GetValue("target")) || this.RequestParams.GetValue("target").Equals("me")))
 			{
-				this.RequestParams.hQ("relationtype", "owned_ad_accounts");
+				this.RequestParams.Set("relationtype", "owned_ad_accounts");
 			}
 		}
 
@@ -491,7 +491,7 @@ namespace FacebookConnector {
 
 			if (!(Strings.IsNullOrEmpty(Context.wn("business"))))
 			{
-				this.RequestParams.hQ("business", Context.wn("business"));
+				this.RequestParams.Set("business", Context.wn("business"));
 			}
 		}
 
@@ -529,12 +529,12 @@ namespace FacebookConnector {
 			else if (where.ContainsKey ("scheduledreportid[=]"))
 			{
 				Target = where.H ("scheduledreportid[=]");
-				this.RequestParams.hQ ("target", Target);
+				this.RequestParams.Set ("target", Target);
 
 			}
 			else if (!(Strings.IsNullOrEmpty (Target)))
 			{
-				this.RequestParams.hQ ("target", Target);
+				this.RequestParams.Set ("target", Target);
 			}
 			else
 			{
@@ -549,7 +549,7 @@ namespace FacebookConnector {
 			}
 			else if (!(Strings.IsNullOrEmpty (Target)))
 			{
-				this.RequestParams.hQ ("target", Target);
+				this.RequestParams.Set ("target", Target);
 			} 
 			else
 			{
@@ -579,7 +579,7 @@ namespace FacebookConnector {
 
 				if (col.Equals ("updatedtime") && (op.Equals (">") || op.Equals (">=")))
 				{
-					this.RequestParams.hQ ("UpdatedSince", v);
+					this.RequestParams.Set ("UpdatedSince", v);
 				}
 
 			}
@@ -605,7 +605,7 @@ namespace FacebookConnector {
 
 				if (col.Equals ("updatedtime") && (op.Equals (">") || op.Equals (">=")))
 				{
-					this.RequestParams.hQ ("UpdatedSince", v);
+					this.RequestParams.Set ("UpdatedSince", v);
 				}
 			}
 		}
@@ -683,7 +683,7 @@ namespace FacebookConnector {
 						ProviderDateTime sinceDateObj =  bd.l (sinceDate, false, true);
 						ProviderDateTime untilDateObj =  Strings.IsNullOrEmpty (untilDate) ? ProviderDateTime.k () : bd.l (untilDate, false, true);
 						string timeInterval =  "{'since':'" + sinceDateObj.id ("yyyy-MM-dd") + "', 'until':'" + untilDateObj.id ("yyyy-MM-dd") + "'}";
-						this.RequestParams.hQ ("TimeInterval", timeInterval);
+						this.RequestParams.Set ("TimeInterval", timeInterval);
 					}
 					catch (Exception e)
 					{
@@ -694,7 +694,7 @@ namespace FacebookConnector {
 				}
 				else if (where.ContainsKey ("datepreset[=]"))
 				{
-					this.RequestParams.hQ ("DatePreset", where.H ("datepreset[=]"));
+					this.RequestParams.Set ("DatePreset", where.H ("datepreset[=]"));
 				}
 
 				string extraUrlParameters =  "";
@@ -734,23 +734,23 @@ namespace FacebookConnector {
 				if(additionalFilter.W() > 0)
 				{
 					string fil  = "[{'field':'ad.effective_status','operator':'IN','value':[" + additionalFilter.ToString () + "]}]";
-					this.RequestParams.hQ("Filter", fil);
+					this.RequestParams.Set("Filter", fil);
 				}
 				
-				this.RequestParams.hQ ("ActionBreakdowns", actionBreakdownValues);
-				this.RequestParams.hQ ("Breakdowns", breakdownValues);
-				this.RequestParams.hQ ("ExtraUrlParameters", extraUrlParameters);
+				this.RequestParams.Set ("ActionBreakdowns", actionBreakdownValues);
+				this.RequestParams.Set ("Breakdowns", breakdownValues);
+				this.RequestParams.Set ("ExtraUrlParameters", extraUrlParameters);
 				if (where.ContainsKey ("timeincrement[=]"))
 				{
-					this.RequestParams.hQ ("TimeIncrement", where.H ("timeincrement[=]"));
+					this.RequestParams.Set ("TimeIncrement", where.H ("timeincrement[=]"));
 				}
 				if (where.ContainsKey ("level[=]"))
 				{
-					this.RequestParams.hQ ("Level", where.H ("level[=]"));
+					this.RequestParams.Set ("Level", where.H ("level[=]"));
 				}
 				if (where.ContainsKey ("actionattributionwindows[=]"))
 				{
-					this.RequestParams.hQ ("ActionAttributionWindows", where.H ("actionattributionwindows[=]"));
+					this.RequestParams.Set ("ActionAttributionWindows", where.H ("actionattributionwindows[=]"));
 
 				}
 
@@ -907,7 +907,7 @@ namespace FacebookConnector {
 			{
 				if (!(Strings.IsNullOrEmpty (AccessTokenHelper.b (Connection))))
 				{
-					this.RequestParams.hQ ("Target", "me");
+					this.RequestParams.Set ("Target", "me");
 					return;
 				}
 				else
@@ -927,7 +927,7 @@ namespace FacebookConnector {
 			{
 				if (!(Strings.IsNullOrEmpty (AccessTokenHelper.b (Connection))))
 				{
-					this.RequestParams.hQ ("Target", "me");
+					this.RequestParams.Set ("Target", "me");
 					return;
 				}
 				else
@@ -942,7 +942,7 @@ namespace FacebookConnector {
 			{
 				if (!(Strings.IsNullOrEmpty (AccessTokenHelper.b (Connection))))
 				{
-					this.RequestParams.hQ ("Target", "me");
+					this.RequestParams.Set ("Target", "me");
 					return;
 				}
 				else
@@ -1008,14 +1008,14 @@ namespace FacebookConnector {
 				}
 			}
 
-			this.RequestParams.hQ ("ExtraUrlParameters", extraUrlParameters);
+			this.RequestParams.Set ("ExtraUrlParameters", extraUrlParameters);
 		}
 		private void PrepareLikes(CountingMap<string, string> where) {
 			if (Strings.IsNullOrEmpty (Target))
 			{
 				if (!(Strings.IsNullOrEmpty (AccessTokenHelper.b (Connection))))
 				{
-					this.RequestParams.hQ ("Target", "me");
+					this.RequestParams.Set ("Target", "me");
 					return;
 				}
 				else
@@ -1040,7 +1040,7 @@ namespace FacebookConnector {
 		private void PrepareNewsFeed(string o, CountingMap<string, string> p) {
 			if (!(Strings.IsNullOrEmpty (o)))
 			{
-				this.RequestParams.hQ ("RelationType", "feed");
+				this.RequestParams.Set ("RelationType", "feed");
 
 			}
 		}
@@ -1057,17 +1057,17 @@ namespace FacebookConnector {
 			// page; with neither id nor target, the pages of the authenticated account are listed.
 			if (!(!where.ContainsKey ("parentid[=]") || where.ContainsKey ("id[=]")))
 			{
-				this.RequestParams.hQ ("Target", where.H ("parentid[=]"));
-				this.RequestParams.hQ ("RelationType", "global_brand_children");
+				this.RequestParams.Set ("Target", where.H ("parentid[=]"));
+				this.RequestParams.Set ("RelationType", "global_brand_children");
 				ActiveRequest = new RelationSearch();
 			}
 			else if (where.ContainsKey ("id[=]"))
 			{
-				this.RequestParams.hQ ("ID", where.H ("id[=]"));
+				this.RequestParams.Set ("ID", where.H ("id[=]"));
 			}
 			else if (!(where.Contains ("target[=]") || !Strings.IsNullOrEmpty (Target)))
 			{
-				this.RequestParams.hQ ("RelationType", "accounts");
+				this.RequestParams.Set ("RelationType", "accounts");
 				ActiveRequest = new RelationSearch();
 			}
 
@@ -1081,19 +1081,19 @@ namespace FacebookConnector {
 
 			if (!(Strings.IsNullOrEmpty (Target)))
 			{
-				this.RequestParams.hQ ("Target", Target);
-				this.RequestParams.hQ ("RelationType", "photos");
+				this.RequestParams.Set ("Target", Target);
+				this.RequestParams.Set ("RelationType", "photos");
 			} 
 			else
 			{
-				this.RequestParams.hQ ("RelationType", "photos/uploaded");
+				this.RequestParams.Set ("RelationType", "photos/uploaded");
 			}
 		}
 
 		private void PreparePlaces(CountingMap<string, string> where) {
 			if (where.ContainsKey ("id[=]"))
 			{
-				this.RequestParams.hQ ("ID", where.H ("id[=]"));
+				this.RequestParams.Set ("ID", where.H ("id[=]"));
 			}
 		}
 
@@ -1134,19 +1134,19 @@ namespace FacebookConnector {
 						}
 					}
 
-					this.RequestParams.hQ ("fields", sb.ToString ());
+					this.RequestParams.Set ("fields", sb.ToString ());
 				}
 			}
 			else if (Strings.IsNullOrEmpty (Target))
 			{
 				if (!(Strings.IsNullOrEmpty (AccessTokenHelper.b (Connection))))
 				{
-					this.RequestParams.hQ ("Target", "me");
+					this.RequestParams.Set ("Target", "me");
 					// When authenticating as a page, the "me" target lists published posts
 					// instead.
 					if (!(Strings.IsNullOrEmpty (Connection.GetConnectionProperty ("AuthenticateAsPage"))))
 					{
-						this.RequestParams.hQ ("RelationType", "published_posts");
+						this.RequestParams.Set ("RelationType", "published_posts");
 					}
 				}
 				else
@@ -1176,7 +1176,7 @@ namespace FacebookConnector {
 		private void PrepareUsers(CountingMap<string, string> where) {
 			if (!where.ContainsKey ("id[=]"))
 			{
-				this.RequestParams.hQ ("ID", "me");
+				this.RequestParams.Set ("ID", "me");
 			}
 		}
 

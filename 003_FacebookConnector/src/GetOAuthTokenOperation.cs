@@ -35,34 +35,34 @@ namespace FacebookConnector
             // A trailing slash is added to the callback so it matches the redirect registered with
             // Facebook.
             V = ReportRequestBase.EnsureTrailingSlash(context.wn("CallbackUrl"));
-            this.RequestParams.hQ("callback_url", V);
+            this.RequestParams.Set("callback_url", V);
         }
-        this.RequestParams.hQ("auth_type", context.wn("AuthType"));
+        this.RequestParams.Set("auth_type", context.wn("AuthType"));
         flag = Strings.IsNullOrEmpty(context.wn("Permissions"));
         if (!flag) {
-            this.RequestParams.hQ("Scope", context.wn("Permissions"));
+            this.RequestParams.Set("Scope", context.wn("Permissions"));
         } else {
             flag = Strings.IsNullOrEmpty(Connection.GetConnectionProperty("Permissions"));
             if (!flag) {
-                this.RequestParams.hQ("Scope", Connection.GetConnectionProperty("Permissions"));
+                this.RequestParams.Set("Scope", Connection.GetConnectionProperty("Permissions"));
             } else {
                 // The shorter default scope applies when both oauthclientid and oauthclientsecret
                 // are set; otherwise the broader default scope is requested.
                 flag = !Strings.IsNullOrEmpty(Connection.GetConnectionProperty("oauthclientid")) || !Strings.IsNullOrEmpty(Connection.GetConnectionProperty("oauthclientsecret"));
                 if (!flag) {
-                    this.RequestParams.hQ("Scope", "public_profile,email,manage_pages,read_insights,ads_read,business_management");
+                    this.RequestParams.Set("Scope", "public_profile,email,manage_pages,read_insights,ads_read,business_management");
                 } else {
-                    this.RequestParams.hQ("Scope", "user_events,user_birthday,user_photos,user_videos,user_likes,user_hometown,user_location,user_tagged_places,read_insights,manage_pages,ads_read,publish_pages,business_management,instagram_basic,instagram_manage_insights");
+                    this.RequestParams.Set("Scope", "user_events,user_birthday,user_photos,user_videos,user_likes,user_hometown,user_location,user_tagged_places,read_insights,manage_pages,ads_read,publish_pages,business_management,instagram_basic,instagram_manage_insights");
                 }
             }
         }
-        this.RequestParams.hQ("state", context.wn("State"));
+        this.RequestParams.Set("state", context.wn("State"));
         // The fixed state and callback are used when client_id is the placeholder value or the
         // callback is already the default one.
         flag = !Strings.EqualsIgnoreCase("YOUR_FACEBOOK_APP_ID", this.RequestParams.GetValue("client_id")) && !Strings.EqualsIgnoreCase("https://oauth.example/oauth/", this.RequestParams.GetValue("callback_url"));
         if (!flag) {
-            this.RequestParams.hQ("state", "http://localhost:33333/");
-            this.RequestParams.hQ("callback_url", "https://oauth.example/oauth/");
+            this.RequestParams.Set("state", "http://localhost:33333/");
+            this.RequestParams.Set("callback_url", "https://oauth.example/oauth/");
         }
         // An existing AccessToken is returned directly with the persisted expiry, and the OAuth
         // exchange is skipped.

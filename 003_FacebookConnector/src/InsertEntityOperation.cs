@@ -23,18 +23,18 @@ namespace FacebookConnector
             }
             LoadColumns();
             ValidateInputs(Context, Connection);
-            RequestParams.hQ("Target", Target);
+            RequestParams.Set("Target", Target);
             bool isReportSchedule = "adreportschedules".Equals(model.wn("relationtype"));
             if (isReportSchedule)
             {
-                RequestParams.hQ("target", model.wn("accountid"));
+                RequestParams.Set("target", model.wn("accountid"));
             }
             else
             {
                 bool isFeedWithoutTarget = ("feed".Equals(model.wn("relationtype")) && Strings.IsNullOrEmpty(Target));
                 if (isFeedWithoutTarget)
                 {
-                    RequestParams.hQ("Target", "me");
+                    RequestParams.Set("Target", "me");
                 }
             }
             bool fieldsReady = TryPrepareFields();

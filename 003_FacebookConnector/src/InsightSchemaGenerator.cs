@@ -106,7 +106,7 @@ namespace FacebookConnector
       string startDate = context.wn("FromDateTime");
 
       // This is stored before the name is upper-cased, so the request carries the lower-case form.
-      RequestParams.hQ("InsightName", tableName);
+      RequestParams.Set("InsightName", tableName);
       // From here on tableName holds the upper-case form; the schema title uses it, and the
       // script's insightname lowers it again.
       tableName = tableName.ToUpper();
@@ -126,15 +126,15 @@ namespace FacebookConnector
       var periods = GetSupportedPeriods(appInsight);
       var periodsSplitted = Strings.Lp(periods, ",");
       var defaultPeriod = SelectPeriod(periodsSplitted, startDate, endDate);
-      RequestParams.hQ("Period", defaultPeriod);
+      RequestParams.Set("Period", defaultPeriod);
 
-      RequestParams.hQ("Target", target);
-      RequestParams.hQ("Fromdatetime", startDate);
-      RequestParams.hQ("ToDateTime", endDate);
+      RequestParams.Set("Target", target);
+      RequestParams.Set("Fromdatetime", startDate);
+      RequestParams.Set("ToDateTime", endDate);
 
       // Marks the request as an app insight; the generated script sets isapp to true as well, so
       // later retrievals send the same flag.
-      RequestParams.hQ("IsApp", "true");
+      RequestParams.Set("IsApp", "true");
 
       ((CommandRunner)context).eK(new InsightsConnector(), RequestParams);
 

@@ -472,7 +472,7 @@ namespace FacebookConnector {
         // config is filled but not passed to the script call below.
         IParameterBag config = RowFactory.CreateRow();
 
-        config.hQ("description", "Stored procedure listing from sys script.");
+        config.Set("description", "Stored procedure listing from sys script.");
         string scriptUri = Strings.k(Connection.aM(), scriptName);
         if (ProcedureName != null) {
           input.O("ProcedureName", ProcedureName);
@@ -955,7 +955,7 @@ namespace FacebookConnector {
 
               // The effective flag is written back into the row so it ends up among the table's
               // properties.
-              row.hQ("SupportGetDeleted", supportGetDeleted ? "true" : "false");
+              row.Set("SupportGetDeleted", supportGetDeleted ? "true" : "false");
               ResultList<string> properties = GetMetadataNameValueList(row, null);
               tables.Add(new TableInfo(GetCatalogOrDefault(catalogName), GetSchemaOrDefault(schemaName), tableName, type, null, info, hidden, properties));
             }
@@ -1032,7 +1032,7 @@ namespace FacebookConnector {
                 }
               }
 
-              row.hQ("SupportGetDeleted", supportGetDeleted ? "true" : "false");
+              row.Set("SupportGetDeleted", supportGetDeleted ? "true" : "false");
               ResultList<string> properties = GetMetadataNameValueList(row, null);
               tables.Add(new TableInfo(GetCatalogOrDefault(catalogName), GetSchemaOrDefault(schemaName), tableName, type, null, info, hidden, properties));
             }

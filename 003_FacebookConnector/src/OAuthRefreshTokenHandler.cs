@@ -11,7 +11,7 @@ namespace FacebookConnector
         public void Execute(IRequestContext mirorelModel)
         {
             Begin(mirorelModel);
-            RequestParams.hQ("AccessToken", mirorelModel.wn("oauthrefreshtoken"));
+            RequestParams.Set("AccessToken", mirorelModel.wn("oauthrefreshtoken"));
             new TestConnectionOperation().TestConnection(mirorelModel, RequestParams);
             mirorelModel.eB("oauthrefreshtoken", mirorelModel.wn("oauthrefreshtoken"));
             mirorelModel.eB("oauthaccesstoken", mirorelModel.wn("oauthrefreshtoken"));

@@ -24,9 +24,9 @@ namespace FacebookConnector {
 			if ( !i ){
 				
 				try {
-					c.hQ("Target", "me");
-					c.hQ("RelationType", "");
-					c.hQ("Limit", "1");
+					c.Set("Target", "me");
+					c.Set("RelationType", "");
+					c.Set("Limit", "1");
 					((CommandRunner)(object)b).eD(new RelationSearch(),c);
 				} catch (Exception h) {
 					throw MessageLocalizer.CreateException("TestConnectionException", "Could not authenticate to Facebook: {0}.", Strings.LT(h));
@@ -96,16 +96,16 @@ namespace FacebookConnector {
 			}
 			
 			if(Strings.IsNullOrEmpty(url)){
-				RequestParams.hQ("Source",fileSource);
-				RequestParams.hQ("OverrideContentType","");
+				RequestParams.Set("Source",fileSource);
+				RequestParams.Set("OverrideContentType","");
 			}else{
-				RequestParams.hQ("Source",url);
+				RequestParams.Set("Source",url);
 			}
 			
-			RequestParams.hQ("Target",b.wn("Target"));
-			RequestParams.hQ("MediaType","photos");
-			RequestParams.hQ("caption",b.wn("caption"));
-			RequestParams.hQ("published",b.wn("Publish"));
+			RequestParams.Set("Target",b.wn("Target"));
+			RequestParams.Set("MediaType","photos");
+			RequestParams.Set("caption",b.wn("caption"));
+			RequestParams.Set("published",b.wn("Publish"));
 			
 			b.eD(new FacebookMediaUploader(), RequestParams);
 			
@@ -130,16 +130,16 @@ namespace FacebookConnector {
 			}
 			
 			if(Strings.IsNullOrEmpty(url)){
-				RequestParams.hQ("Source",fileSource);
-				RequestParams.hQ("OverrideContentType","");
+				RequestParams.Set("Source",fileSource);
+				RequestParams.Set("OverrideContentType","");
 			}else{
-				RequestParams.hQ("Source",url);
+				RequestParams.Set("Source",url);
 			}
 			
-			RequestParams.hQ("Target",b.wn("Target"));
-			RequestParams.hQ("MediaType","videos");
-			RequestParams.hQ("caption",b.wn("caption"));
-			RequestParams.hQ("title",b.wn("title"));
+			RequestParams.Set("Target",b.wn("Target"));
+			RequestParams.Set("MediaType","videos");
+			RequestParams.Set("caption",b.wn("caption"));
+			RequestParams.Set("title",b.wn("title"));
 			
 			try {
 				b.eD(new FacebookMediaUploader(), RequestParams);

@@ -26,8 +26,8 @@ namespace FacebookConnector
             string str5_uri = parameters.GetValue("URL");
             // RelationType, Target and URL are overwritten for the page search here and put back
             // before returning, so the caller's parameters come out unchanged on success.
-            parameters.hQ("RelationType", "accounts");
-            parameters.hQ("Target", "me");
+            parameters.Set("RelationType", "accounts");
+            parameters.Set("Target", "me");
             IParameterBag[] apiHfRList = ((CommandRunner)context).eK(new RelationSearch(), parameters);
             string toLower = str.ToLower();
             bool flag2 = true;
@@ -55,8 +55,8 @@ namespace FacebookConnector
                         // example, 2.0 hours after 00:00 on 1970-01-02 gives 1560.
                         long num2 = (long)TimeSpan.FromTicks(ticks - now.Ticks).TotalMinutes;
                         str2 = hqR2.GetValue("access_token");
-                        hqR.hQ("_persist_page_access_token_expires", num2 + "");
-                        hqR.hQ("_persist_page_access_token", str2);
+                        hqR.Set("_persist_page_access_token_expires", num2 + "");
+                        hqR.Set("_persist_page_access_token", str2);
                     }
                     flag = Strings.IsNullOrEmpty(hqR2.GetValue("Nextpage"));
                     if (!flag) {
@@ -72,7 +72,7 @@ namespace FacebookConnector
                     flag2 = false;
                 }
                 else {
-                    parameters.hQ("URL", str6);
+                    parameters.Set("URL", str6);
                     apiHfRList = ((CommandRunner)context).eK(new RelationSearch(), parameters);
                 }
             }
@@ -86,9 +86,9 @@ namespace FacebookConnector
                 objArray[0] = str;
                 throw MessageLocalizer.CreateException(str9, str10, objArray);
             }
-            parameters.hQ("Target", str4);
-            parameters.hQ("RelationType", str3);
-            parameters.hQ("URL", str5_uri);
+            parameters.Set("Target", str4);
+            parameters.Set("RelationType", str3);
+            parameters.Set("URL", str5_uri);
             return str2;
         }
         return str5;

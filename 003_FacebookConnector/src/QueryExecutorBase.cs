@@ -824,7 +824,7 @@ namespace FacebookConnector
             if ( metaInf != null ) {
 
                 IParameterBag row = RowFactory.CreateRow();
-                row.hQ("NextPageToken", metaInf.eg());
+                row.Set("NextPageToken", metaInf.eg());
 
                 resultSet.N(row);
             }

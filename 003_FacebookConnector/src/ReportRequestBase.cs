@@ -188,7 +188,7 @@ namespace FacebookConnector
 				String fieldValue = RequestParams.GetValue(columnName);
 				if (RequestParams.GetValue(columnName) != null)
 				{
-					RequestParams.hQ("FieldType#", ColumnDefinitionFactory.N(Columns.z(index)));
+					RequestParams.Set("FieldType#", ColumnDefinitionFactory.N(Columns.z(index)));
 					if (Strings.EqualsIgnoreCase(Columns.j(0), "Posts"))
 					{
 						if ((Strings.EqualsIgnoreCase(columnName, "Link") && Query.GetStatementType() == StatementType.INSERT && Strings.xj(Connection.GetConnectionProperty("UploadLinkedMedia"), false)) && !mediaAttached)
@@ -208,7 +208,7 @@ namespace FacebookConnector
 									mediaAttached = true;
 									if (Strings.IsNullOrEmpty(RequestParams.GetValue("Target")))
 									{
-										RequestParams.hQ("Target", "me");
+										RequestParams.Set("Target", "me");
 									}
 
 								}
@@ -225,8 +225,8 @@ namespace FacebookConnector
 
 					}
 
-					RequestParams.hQ("FieldName#", fieldName);
-					RequestParams.hQ("Fieldvalue#", fieldValue);
+					RequestParams.Set("FieldName#", fieldName);
+					RequestParams.Set("Fieldvalue#", fieldValue);
 				}
 
 			}
@@ -244,19 +244,19 @@ namespace FacebookConnector
 
 			IParameterBag uploadParams = Context.iX();
 			Strings.DZ(RequestParams, uploadParams, false);
-			uploadParams.hQ("Source", source);
-			uploadParams.hQ("MediaType", mediaKind);
+			uploadParams.Set("Source", source);
+			uploadParams.Set("MediaType", mediaKind);
 			if (Strings.EqualsIgnoreCase(mediaKind, "videos"))
 			{
-				uploadParams.hQ("Title", Context.wn("message"));
-				uploadParams.hQ("Description", Context.wn("description"));
-				uploadParams.hQ("Caption", Context.wn("caption"));
-				uploadParams.hQ("Target", Context.wn("target"));
+				uploadParams.Set("Title", Context.wn("message"));
+				uploadParams.Set("Description", Context.wn("description"));
+				uploadParams.Set("Caption", Context.wn("caption"));
+				uploadParams.Set("Target", Context.wn("target"));
 				Context.eD(new FacebookMediaUploader(), uploadParams);
 				return "video";
 			}
 
-			uploadParams.hQ("published", "False");
+			uploadParams.Set("published", "False");
 			IParameterBag[] results = Context.eK(new FacebookMediaUploader(), uploadParams);
 			String id = "";
 			if (results.Length > 0)
@@ -437,8 +437,8 @@ namespace FacebookConnector
 				String name = TargetParameterNames[index];
 				if (!Strings.IsNullOrEmpty(context.wn(name)))
 				{
-					requestParams.hQ(name, context.wn(name));
-					resumeParams.hQ(name, context.wn(name));
+					requestParams.Set(name, context.wn(name));
+					resumeParams.Set(name, context.wn(name));
 				}
 
 			}
@@ -453,11 +453,11 @@ namespace FacebookConnector
                 string target = targets.RK(0);
                 Rows.Clear();
                 Target = target;
-                RequestParams.hQ("target", target);
+                RequestParams.Set("target", target);
                 RequestParams.wK("URL");
                 if (!Strings.IsNullOrEmpty(url))
                 {
-                    RequestParams.hQ("URL", url);
+                    RequestParams.Set("URL", url);
                 }
 
                 bool hasNextPage = true;
@@ -544,12 +544,12 @@ namespace FacebookConnector
 			{
 				AccessTokenHelper.W(Context, Connection, RequestParams);
 				IRequestHandler previousRequest = ActiveRequest;
-				RequestParams.hQ("method", "POST");
+				RequestParams.Set("method", "POST");
 				RunRequest(ActiveRequest, RequestParams, sink);
-				RequestParams.hQ("method", "GET");
+				RequestParams.Set("method", "GET");
 				IResultRow row = (IResultRow)Rows.O(0);
 				String reportRunId = row.k("report_run_id");
-				RequestParams.hQ("relationtype", "");
+				RequestParams.Set("relationtype", "");
 				int percent = 0;
 				String status = "";
 				long now = ProviderDateTime.k().os();
@@ -560,11 +560,11 @@ namespace FacebookConnector
 				String fromDateTime = RequestParams.GetValue("Fromdatetime");
 				String toDateTime = RequestParams.GetValue("ToDateTime");
 				String extraUrlParameters = RequestParams.GetValue("ExtraUrlParameters");
-				RequestParams.hQ("ID", reportRunId);
-				RequestParams.hQ("Fields", null);
-				RequestParams.hQ("Fromdatetime", null);
-				RequestParams.hQ("ToDateTime", null);
-				RequestParams.hQ("ExtraUrlParameters", null);
+				RequestParams.Set("ID", reportRunId);
+				RequestParams.Set("Fields", null);
+				RequestParams.Set("Fromdatetime", null);
+				RequestParams.Set("ToDateTime", null);
+				RequestParams.Set("ExtraUrlParameters", null);
 				while (true)
 				{
 					Rows.Clear();
@@ -608,19 +608,19 @@ namespace FacebookConnector
 				}
 
 				String target = RequestParams.GetValue("Target");
-				RequestParams.hQ("Target", reportRunId);
-				RequestParams.hQ("RelationType", "insights");
+				RequestParams.Set("Target", reportRunId);
+				RequestParams.Set("RelationType", "insights");
 				ActiveRequest = new RelationSearch();
 				Rows.Clear();
 				RunRequest(ActiveRequest, RequestParams, sink);
 				ActiveRequest = previousRequest;
-				RequestParams.hQ("ID", "");
-				RequestParams.hQ("method", "GET");
-				RequestParams.hQ("Target", target);
-				RequestParams.hQ("Fields", fields);
-				RequestParams.hQ("Fromdatetime", fromDateTime);
-				RequestParams.hQ("ToDateTime", toDateTime);
-				RequestParams.hQ("ExtraUrlParameters", extraUrlParameters);
+				RequestParams.Set("ID", "");
+				RequestParams.Set("method", "GET");
+				RequestParams.Set("Target", target);
+				RequestParams.Set("Fields", fields);
+				RequestParams.Set("Fromdatetime", fromDateTime);
+				RequestParams.Set("ToDateTime", toDateTime);
+				RequestParams.Set("ExtraUrlParameters", extraUrlParameters);
 			}
 
 		}

@@ -216,7 +216,7 @@ namespace FacebookConnector {
               if (values.O(offset) is ObjectList) {
                 property.hw(name, (ObjectList)values.O(offset));
               } else {
-                property.hQ(name, (string)values.O(offset));
+                property.Set(name, (string)values.O(offset));
               }
             }
           }

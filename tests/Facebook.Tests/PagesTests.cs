@@ -39,11 +39,11 @@ namespace Facebook.Tests
         private static ResultRow Inputs(LocalGraphServer server)
         {
             ResultRow inputs = new ResultRow();
-            inputs.hQ("AccessToken", "page-token");
-            inputs.hQ("Version", "2.12");
-            inputs.hQ("proxy_server", "127.0.0.1");
-            inputs.hQ("proxy_port", server.Port.ToString());
-            inputs.hQ("sslcert", server.Thumbprint);
+            inputs.Set("AccessToken", "page-token");
+            inputs.Set("Version", "2.12");
+            inputs.Set("proxy_server", "127.0.0.1");
+            inputs.Set("proxy_port", server.Port.ToString());
+            inputs.Set("sslcert", server.Thumbprint);
             return inputs;
         }
 
@@ -135,8 +135,8 @@ namespace Facebook.Tests
 
                 SqlStatement statement = query.GetStatement();
                 CountingMap<string, string> where = operation.Batch.BuildFilters(statement, parameters, operation.Columns, false);
-                operation.RequestParams.hQ("ID", where.H("id[=]"));
-                operation.RequestParams.hQ("Fields", operation.Batch.BuildFieldList(statement, operation.Columns, where, context.iK()));
+                operation.RequestParams.Set("ID", where.H("id[=]"));
+                operation.RequestParams.Set("Fields", operation.Batch.BuildFieldList(statement, operation.Columns, where, context.iK()));
                 operation.ActiveRequest = new EntityGet();
                 operation.ExecuteThrottled(operation);
                 operation.ProcessRows(where, operation.Batch, false);
@@ -202,7 +202,7 @@ namespace Facebook.Tests
                 ConnectionSession session = Session(server);
                 RequestContext context = Context(session, null, null);
                 ResultRow inputs = Inputs(server);
-                inputs.hQ("ID", "42");
+                inputs.Set("ID", "42");
                 AccessTokenHelper.W(context, session, inputs);
 
                 Assert.Equal("token-of-42", inputs.GetValue("AccessToken"));

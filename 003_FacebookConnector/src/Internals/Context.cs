@@ -6,7 +6,7 @@ namespace FacebookConnector
 {
 	/// <summary>
 	/// A set of named values, each name holding one or more values (the inputs of an operation, an
-	/// output row): GetValue and wn read the first value, hJ one by index, iZ counts them, hQ sets the
+	/// output row): GetValue and wn read the first value, hJ one by index, iZ counts them, Set sets the
 	/// value, mQ sets one by index, wK removes the name, wt gives them all.
 	/// </summary>
 	internal interface IParameterBag
@@ -15,7 +15,6 @@ namespace FacebookConnector
 		string hJ(string name, int index);
 		int iZ(string name);
 		string[] iZ();
-		void hQ(string name, string value);
 		void mQ(string name, string value, int index);
 		void wK(string name);
 		Hashtable wt();
@@ -55,7 +54,7 @@ namespace FacebookConnector
 			return name != null && values.TryGetValue(name, out list) ? list.Count : 0;
 		}
 
-		public void hQ(string name, string value)
+		public void Set(string name, string value)
 		{
 			List<string> list;
 			if (!values.TryGetValue(name, out list))
@@ -92,7 +91,6 @@ namespace FacebookConnector
 			}
 		}
 
-		public void Set(string name, string value) { hQ(name, value); }
 		public string Get(string name) { return GetValue(name); }
 		public int GetValueCount(string name) { return iZ(name); }
 
@@ -128,7 +126,7 @@ namespace FacebookConnector
 		public string N(string name) { return GetValue(name); }
 		public string BS(string name, bool emptyAsNull) { string v = GetValue(name); return emptyAsNull && v == "" ? null : v; }
 		public ElementList Br(string name, bool unused) { ElementList list = new ElementList(); list.AddRange(ValuesOf(name)); return list; }
-		public void Bz(string name, string value) { hQ(name, value); }
+		public void Bz(string name, string value) { Set(name, value); }
 		/// <summary>Every value of another row copied in (BO); with keep, names this row holds keep their values.</summary>
 		public void BO(ResultRow other, bool keep)
 		{
@@ -213,7 +211,7 @@ namespace FacebookConnector
 
 		public void hm(string name, string value)
 		{
-			values.hQ(name, value);
+			values.Set(name, value);
 		}
 
 		/// <summary>Removes a name.</summary>
@@ -347,7 +345,7 @@ namespace FacebookConnector
 		public string ew(string name, int index) { return inputs.hJ(name, index); }
 		public IParameterBag iK() { return inputs; }
 		public IParameterBag iX() { return item; }
-		public void eB(string name, string value) { item.hQ(name, value); }
+		public void eB(string name, string value) { item.Set(name, value); }
 		public IParameterBag iL() { return item; }
 
 		/// <summary>Pushes the item as a row and starts a new one.</summary>

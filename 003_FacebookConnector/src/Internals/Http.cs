@@ -306,7 +306,7 @@ namespace FacebookConnector
 				object value = Find(document, mapping.Key);
 				if (value != null && !(value is IDictionary) && !(value is ArrayList))
 				{
-					row.hQ(Convert.ToString(mapping.Value, CultureInfo.InvariantCulture), Text(value));
+					row.Set(Convert.ToString(mapping.Value, CultureInfo.InvariantCulture), Text(value));
 				}
 			}
 			foreach (KeyValuePair<string, object> aggregate in aggregatePaths)
@@ -314,7 +314,7 @@ namespace FacebookConnector
 				object value = Find(document, aggregate.Key);
 				if (value != null)
 				{
-					row.hQ(Convert.ToString(aggregate.Value, CultureInfo.InvariantCulture), new JavaScriptSerializer().Serialize(value));
+					row.Set(Convert.ToString(aggregate.Value, CultureInfo.InvariantCulture), new JavaScriptSerializer().Serialize(value));
 				}
 			}
 			if (owner != null)
@@ -359,7 +359,7 @@ namespace FacebookConnector
 			}
 			else if (value != null)
 			{
-				row.hQ(name, Text(value));
+				row.Set(name, Text(value));
 			}
 		}
 

@@ -684,7 +684,7 @@ namespace FacebookConnector
 				ObjectList list = value as ObjectList;
 				if (list == null)
 				{
-					row.hQ(entry.Key, (string)value);
+					row.Set(entry.Key, (string)value);
 					continue;
 				}
 				for (int i = 0; i < list.Count; i++) row.mQ(entry.Key, (string)list[i], i);

@@ -395,7 +395,7 @@ namespace FacebookConnector
 			{
 				int place = Convert.ToInt32(entry.Value, System.Globalization.CultureInfo.InvariantCulture);
 				object value = place < values.Count ? values[place] : null;
-				row.hQ(entry.Key, value == null ? null : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
+				row.Set(entry.Key, value == null ? null : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
 			}
 			return row;
 		}

@@ -38,11 +38,10 @@ namespace FacebookConnector
 		public string hJ(string name, int index) { return index == 0 ? GetValue(name) : null; }
 		public int iZ(string name) { return GetValue(name) == null ? 0 : 1; }
 		public string[] iZ() { return connection.ListConnectionPropertyNames().ToArray(); }
-		public void hQ(string name, string value) { connection.SetConnectionProperty(name, value); }
-		public void mQ(string name, string value, int index) { hQ(name, value); }
-		public void wK(string name) { hQ(name, null); }
+		public void Set(string name, string value) { connection.SetConnectionProperty(name, value); }
+		public void mQ(string name, string value, int index) { Set(name, value); }
+		public void wK(string name) { Set(name, null); }
 		public bool wn() { return false; }
-		public void Set(string name, string value) { hQ(name, value); }
 		public string Get(string name) { return GetValue(name); }
 		public int GetValueCount(string name) { return iZ(name); }
 

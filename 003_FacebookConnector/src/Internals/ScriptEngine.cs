@@ -337,9 +337,9 @@ namespace FacebookConnector
 						string name = System.IO.Path.GetFileNameWithoutExtension(file);
 						if (Matches(context.wn("TableName"), name))
 						{
-							row.hQ("TableName", name);
-							row.hQ("TableType", "TABLE");
-							row.hQ("Description", Info(File.ReadAllText(file), "description"));
+							row.Set("TableName", name);
+							row.Set("TableType", "TABLE");
+							row.Set("Description", Info(File.ReadAllText(file), "description"));
 							context.Options.A().Add(row);
 						}
 					}
@@ -436,22 +436,22 @@ namespace FacebookConnector
 				Dictionary<string, string> a = Attributes(m.Groups[1].Value);
 				string value;
 				IParameterBag row = RowFactory.CreateRow();
-				row.hQ("TableName", table);
-				row.hQ("ColumnName", a.TryGetValue("name", out value) ? value : null);
-				row.hQ("DataTypeName", a.TryGetValue("xs:type", out value) ? value : "string");
-				row.hQ("IsKey", a.TryGetValue("key", out value) ? value : "false");
-				row.hQ("IsReadOnly", a.TryGetValue("readonly", out value) ? value : "false");
-				row.hQ("IsNullable", a.TryGetValue("required", out value) && Strings.xj(value, false) ? "false" : "true");
+				row.Set("TableName", table);
+				row.Set("ColumnName", a.TryGetValue("name", out value) ? value : null);
+				row.Set("DataTypeName", a.TryGetValue("xs:type", out value) ? value : "string");
+				row.Set("IsKey", a.TryGetValue("key", out value) ? value : "false");
+				row.Set("IsReadOnly", a.TryGetValue("readonly", out value) ? value : "false");
+				row.Set("IsNullable", a.TryGetValue("required", out value) && Strings.xj(value, false) ? "false" : "true");
 				if (a.TryGetValue("columnsize", out value))
 				{
-					row.hQ("ColumnSize", value);
+					row.Set("ColumnSize", value);
 				}
-				row.hQ("Description", a.TryGetValue("description", out value) ? value : null);
+				row.Set("Description", a.TryGetValue("description", out value) ? value : null);
 				foreach (KeyValuePair<string, string> pair in a)
 				{
 					if (pair.Key.StartsWith("other:", StringComparison.OrdinalIgnoreCase))
 					{
-						row.hQ(pair.Key, pair.Value);
+						row.Set(pair.Key, pair.Value);
 					}
 				}
 				rows.Add(row);
@@ -501,7 +501,7 @@ namespace FacebookConnector
 							string name = value.StartsWith("_input.") ? value.Substring(7) : value;
 							if (Strings.IsNullOrEmpty(input.GetValue(name)) || !value.StartsWith("_input."))
 							{
-								input.hQ(name, a.TryGetValue("value", out value) ? value : "");
+								input.Set(name, a.TryGetValue("value", out value) ? value : "");
 							}
 						}
 						break;
@@ -599,7 +599,7 @@ namespace FacebookConnector
 				{
 					foreach (KeyValuePair<string, object> pair in request.y())
 					{
-						input.hQ(pair.Key, pair.Value == null ? null : Convert.ToString(pair.Value, System.Globalization.CultureInfo.InvariantCulture));
+						input.Set(pair.Key, pair.Value == null ? null : Convert.ToString(pair.Value, System.Globalization.CultureInfo.InvariantCulture));
 					}
 				}
 				if (request.u() != null)

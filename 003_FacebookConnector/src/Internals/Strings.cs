@@ -259,8 +259,8 @@ namespace FacebookConnector
 			Put(parameters, "ErrorCodePath#", codePaths);
 			Put(parameters, "ErrorRetryPath#", retryPaths);
 			Put(parameters, "ThrottleCode#", throttleCodes);
-			parameters.hQ("ErrorCodeComparison", comparison);
-			parameters.hQ("ResponseFormat", format);
+			parameters.Set("ErrorCodeComparison", comparison);
+			parameters.Set("ResponseFormat", format);
 		}
 
 		private static void Put(IParameterBag parameters, string name, string[] values)

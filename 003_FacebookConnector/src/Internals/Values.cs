@@ -107,7 +107,7 @@ namespace FacebookConnector
 			ResultRow row = RowFactory.CreateRow();
 			for (int i = 0; i < names.Length && i < values.Length; i++)
 			{
-				row.hQ(names[i], values[i]);
+				row.Set(names[i], values[i]);
 			}
 			rows.Add(row);
 		}
