@@ -6,14 +6,13 @@ namespace FacebookConnector
 {
 	/// <summary>
 	/// A set of named values, each name holding one or more values (the inputs of an operation, an
-	/// output row): GetValue and wn read the first value, hJ one by index, iZ counts them, Set sets the
+	/// output row): GetValue and wn read the first value, hJ one by index, GetValueCount counts them, Set sets the
 	/// value, mQ sets one by index, wK removes the name, wt gives them all.
 	/// </summary>
 	internal interface IParameterBag
 	{
 		string wn(string name);
 		string hJ(string name, int index);
-		int iZ(string name);
 		string[] iZ();
 		void mQ(string name, string value, int index);
 		void wK(string name);
@@ -48,7 +47,7 @@ namespace FacebookConnector
 			return name != null && values.TryGetValue(name, out list) && index >= 0 && index < list.Count ? list[index] : null;
 		}
 
-		public int iZ(string name)
+		public int GetValueCount(string name)
 		{
 			List<string> list;
 			return name != null && values.TryGetValue(name, out list) ? list.Count : 0;
@@ -92,7 +91,6 @@ namespace FacebookConnector
 		}
 
 		public string Get(string name) { return GetValue(name); }
-		public int GetValueCount(string name) { return iZ(name); }
 
 		/// <summary>The names that match a pattern with * wildcards, in the order they were set.</summary>
 		public string[] GetNamesLike(string pattern)
@@ -132,7 +130,7 @@ namespace FacebookConnector
 		{
 			foreach (string name in other.iZ())
 			{
-				if (keep && iZ(name) > 0) continue;
+				if (keep && GetValueCount(name) > 0) continue;
 				wK(name);
 				List<string> list = other.ValuesOf(name);
 				for (int i = 0; i < list.Count; i++) mQ(name, list[i], i);
@@ -206,7 +204,7 @@ namespace FacebookConnector
 
 		public int b(string name)
 		{
-			return values.iZ(name);
+			return values.GetValueCount(name);
 		}
 
 		public void hm(string name, string value)
@@ -238,7 +236,7 @@ namespace FacebookConnector
 		{
 			foreach (string name in other.iZ())
 			{
-				if (values.iZ(name) == 0)
+				if (values.GetValueCount(name) == 0)
 				{
 					List<string> list = other.ValuesOf(name);
 					for (int i = 0; i < list.Count; i++)
@@ -341,7 +339,7 @@ namespace FacebookConnector
 		}
 
 		public string wn(string name) { return inputs.GetValue(name); }
-		public int iZ(string name) { return inputs.iZ(name); }
+		public int iZ(string name) { return inputs.GetValueCount(name); }
 		public string ew(string name, int index) { return inputs.hJ(name, index); }
 		public IParameterBag iK() { return inputs; }
 		public IParameterBag iX() { return item; }

@@ -347,13 +347,13 @@ namespace FacebookConnector
 						{
 							if (!(field.Value is IDictionary) && !(field.Value is ArrayList))
 							{
-								row.mQ(name + "_" + field.Key, Text(field.Value), row.iZ(name + "_" + field.Key));
+								row.mQ(name + "_" + field.Key, Text(field.Value), row.GetValueCount(name + "_" + field.Key));
 							}
 						}
 					}
 					else
 					{
-						row.mQ(name, Text(item), row.iZ(name));
+						row.mQ(name, Text(item), row.GetValueCount(name));
 					}
 				}
 			}

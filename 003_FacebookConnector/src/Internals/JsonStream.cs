@@ -705,7 +705,7 @@ namespace FacebookConnector
 			foreach (string name in other.iZ())
 			{
 				row.wK(name);
-				for (int i = 0; i < other.iZ(name); i++) row.mQ(name, other.hJ(name, i), i);
+				for (int i = 0; i < other.GetValueCount(name); i++) row.mQ(name, other.hJ(name, i), i);
 			}
 		}
 

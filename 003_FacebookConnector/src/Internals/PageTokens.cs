@@ -36,14 +36,13 @@ namespace FacebookConnector
 		public string GetValue(string name) { return connection.GetConnectionProperty(name); }
 		public string wn(string name) { return GetValue(name); }
 		public string hJ(string name, int index) { return index == 0 ? GetValue(name) : null; }
-		public int iZ(string name) { return GetValue(name) == null ? 0 : 1; }
+		public int GetValueCount(string name) { return GetValue(name) == null ? 0 : 1; }
 		public string[] iZ() { return connection.ListConnectionPropertyNames().ToArray(); }
 		public void Set(string name, string value) { connection.SetConnectionProperty(name, value); }
 		public void mQ(string name, string value, int index) { Set(name, value); }
 		public void wK(string name) { Set(name, null); }
 		public bool wn() { return false; }
 		public string Get(string name) { return GetValue(name); }
-		public int GetValueCount(string name) { return iZ(name); }
 
 		public Hashtable wt()
 		{

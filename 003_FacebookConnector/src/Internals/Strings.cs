@@ -276,9 +276,9 @@ namespace FacebookConnector
 		{
 			foreach (string name in from.iZ())
 			{
-				if (overwrite || to.iZ(name) == 0)
+				if (overwrite || to.GetValueCount(name) == 0)
 				{
-					for (int i = 0; i < from.iZ(name); i++)
+					for (int i = 0; i < from.GetValueCount(name); i++)
 					{
 						to.mQ(name, from.hJ(name, i), i);
 					}
