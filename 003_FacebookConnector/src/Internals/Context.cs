@@ -6,12 +6,11 @@ namespace FacebookConnector
 {
 	/// <summary>
 	/// A set of named values, each name holding one or more values (the inputs of an operation, an
-	/// output row): GetValue and wn read the first value, hJ one by index, GetValueCount counts them, Set sets the
+	/// output row): GetValue reads the first value, hJ one by index, GetValueCount counts them, Set sets the
 	/// value, mQ sets one by index, wK removes the name, wt gives them all.
 	/// </summary>
 	internal interface IParameterBag
 	{
-		string wn(string name);
 		string hJ(string name, int index);
 		string[] iZ();
 		void mQ(string name, string value, int index);
@@ -32,11 +31,6 @@ namespace FacebookConnector
 		private readonly List<string> order = new List<string>();
 
 		public string GetValue(string name)
-		{
-			return hJ(name, 0);
-		}
-
-		public string wn(string name)
 		{
 			return hJ(name, 0);
 		}

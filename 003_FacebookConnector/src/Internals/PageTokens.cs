@@ -34,7 +34,6 @@ namespace FacebookConnector
 		}
 
 		public string GetValue(string name) { return connection.GetConnectionProperty(name); }
-		public string wn(string name) { return GetValue(name); }
 		public string hJ(string name, int index) { return index == 0 ? GetValue(name) : null; }
 		public int GetValueCount(string name) { return GetValue(name) == null ? 0 : 1; }
 		public string[] iZ() { return connection.ListConnectionPropertyNames().ToArray(); }
