@@ -14,8 +14,8 @@ namespace FacebookConnector
 		{
 			Begin(context);
 			RequestParams.Set("RelationType", "previews");
-			RequestParams.Set("Target", Context.wn("AdCreativeId"));
-			String extraParameters = "ad_format=" + Context.wn("adformat");
+			RequestParams.Set("Target", Context.GetInput("AdCreativeId"));
+			String extraParameters = "ad_format=" + Context.GetInput("adformat");
 			RequestParams.Set("ExtraUrlParameters", extraParameters);
 			try
 			{

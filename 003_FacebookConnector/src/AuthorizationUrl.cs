@@ -33,21 +33,21 @@ namespace FacebookConnector
 
         public static string BuildAuthorizationUrl(OAuthRequest request, IRequestContext context) {
             request.V("2.0");
-            string version = !Strings.IsNullOrEmpty(context.wn("version")) ? context.wn("version") : "2.2";
+            string version = !Strings.IsNullOrEmpty(context.GetInput("version")) ? context.GetInput("version") : "2.2";
             request.l("https://www.facebook.com/v" + version + "/dialog/oauth");
-            bool skip = Strings.IsNullOrEmpty(context.wn("Scope"));
+            bool skip = Strings.IsNullOrEmpty(context.GetInput("Scope"));
             if (!skip) {
-                request.rc().O("scope", context.wn("Scope"));
+                request.rc().O("scope", context.GetInput("Scope"));
             }
-            skip = Strings.IsNullOrEmpty(context.wn("Auth_Type"));
+            skip = Strings.IsNullOrEmpty(context.GetInput("Auth_Type"));
             if (!skip) {
-                request.rc().O("auth_type", context.wn("Auth_Type"));
+                request.rc().O("auth_type", context.GetInput("Auth_Type"));
             }
             // state is passed through only when it is supplied. It is not listed in the
             // description's inputs.
-            skip = Strings.IsNullOrEmpty(context.wn("state"));
+            skip = Strings.IsNullOrEmpty(context.GetInput("state"));
             if (!skip) {
-                request.rc().O("state", context.wn("state"));
+                request.rc().O("state", context.GetInput("state"));
             }
             // The client id, callback and grant type are handled inside AuthFlow.A.
             string result = AuthFlow.A(request, context, true);

@@ -31,7 +31,7 @@ info     += "\r\n</mirorel:info>";
             // The schema text is built in full before anything is written, so a failure while
             // reading the table metadata leaves the target file untouched.
             string schema = BuildSchema(context);
-            Strings.p(context, schema, context.wn("FileName"), false);
+            Strings.p(context, schema, context.GetInput("FileName"), false);
             // The result is set only after the write call returns, so a failing write never
             // reports success.
             context.eB("result", "success");
@@ -39,7 +39,7 @@ info     += "\r\n</mirorel:info>";
         }
         private string BuildSchema(IRequestContext context) {
             IDataConnection connection = (IDataConnection) context.wh("connection");
-            string tableName = context.wn("TableName");
+            string tableName = context.GetInput("TableName");
             try {
                 // Schema-file generation is switched off while the table and column metadata are
                 // read. The failure of this call is ignored, so providers without this property
@@ -59,12 +59,12 @@ info     += "\r\n</mirorel:info>";
             string[] attributeNames = context.iK().wa("rsdattr:*");
             for (int index = 0; index < attributeNames.Length; index++) {
                 string attributeName = attributeNames[index];
-                attributes.Set(attributeName.Substring("rsdattr:".Length), context.wn(attributeName));
+                attributes.Set(attributeName.Substring("rsdattr:".Length), context.GetInput(attributeName));
             }
             // SimplifyNames defaults to true when the input is absent, matching the description
             // above.
-            bool simplifyNames = Strings.xj(context.wn("SimplifyNames"), true);
-            string schema = DataTypeConverter.U(table, columns, attributes, context.wn("GetOp"), context.wn("PostOp"), context.wn("MergeOp"), context.wn("DeleteOp"), context.wn("GetDeletedOp"), simplifyNames);
+            bool simplifyNames = Strings.xj(context.GetInput("SimplifyNames"), true);
+            string schema = DataTypeConverter.U(table, columns, attributes, context.GetInput("GetOp"), context.GetInput("PostOp"), context.GetInput("MergeOp"), context.GetInput("DeleteOp"), context.GetInput("GetDeletedOp"), simplifyNames);
             return schema;
         }
     }

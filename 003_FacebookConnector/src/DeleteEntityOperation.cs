@@ -40,7 +40,7 @@ namespace FacebookConnector
         // Chooses the request type after the base columns are loaded and the inputs have passed
         // validation.
         LoadColumns();
-        this.RequestParams.Set("ID", Context.wn("Id"));
+        this.RequestParams.Set("ID", Context.GetInput("Id"));
         try {
             this.RunRequest(ActiveRequest, this.RequestParams, this);
         } catch (ConnectorException ex) {
@@ -53,9 +53,9 @@ namespace FacebookConnector
         // Stays empty unless the context supplies "targetrequired", so the Target check below
         // applies only when that value is exactly "true".
         string V = "";
-        bool flag = Strings.IsNullOrEmpty(Context.wn("targetrequired"));
+        bool flag = Strings.IsNullOrEmpty(Context.GetInput("targetrequired"));
         if (!flag) {
-            V = Context.wn("targetrequired");
+            V = Context.GetInput("targetrequired");
         }
         flag = !Strings.IsNullOrEmpty(AccessTokenHelper.b(Connection));
         if (!flag) {

@@ -14,7 +14,7 @@ namespace FacebookConnector
         /// </summary>
         public void Execute(IRequestContext context) {
             requestContext = context;
-            bool noId = Strings.IsNullOrEmpty(context.wn("ID"));
+            bool noId = Strings.IsNullOrEmpty(context.GetInput("ID"));
             if (!noId) {
                 SetJsonRoot("/json");
                 ExecuteRead(context, "GET");

@@ -20,14 +20,14 @@ namespace FacebookConnector
         {
             Configure(mirorelModel, false);
             string callbackUrl;
-            if (!Strings.IsNullOrEmpty(mirorelModel.wn("CallbackUrl")))
+            if (!Strings.IsNullOrEmpty(mirorelModel.GetInput("CallbackUrl")))
             {
-                callbackUrl = ReportRequestBase.EnsureTrailingSlash(mirorelModel.wn("CallbackUrl"));
+                callbackUrl = ReportRequestBase.EnsureTrailingSlash(mirorelModel.GetInput("CallbackUrl"));
                 RequestParams.Set("callback_url", callbackUrl);
             }
-            if (!Strings.IsNullOrEmpty(mirorelModel.wn("Permissions")))
+            if (!Strings.IsNullOrEmpty(mirorelModel.GetInput("Permissions")))
             {
-                RequestParams.Set("Scope", mirorelModel.wn("Permissions"));
+                RequestParams.Set("Scope", mirorelModel.GetInput("Permissions"));
             }
             else if (!Strings.IsNullOrEmpty(Connection.GetConnectionProperty("Permissions")))
             {
@@ -41,8 +41,8 @@ namespace FacebookConnector
             {
                 RequestParams.Set("Scope", "user_events,user_birthday,user_photos,user_videos,user_likes,user_hometown,user_location,user_tagged_places,read_insights,manage_pages,ads_read,publish_pages,business_management,instagram_basic,instagram_manage_insights");
             }
-            RequestParams.Set("auth_type", mirorelModel.wn("AuthType"));
-            RequestParams.Set("state", mirorelModel.wn("State"));
+            RequestParams.Set("auth_type", mirorelModel.GetInput("AuthType"));
+            RequestParams.Set("state", mirorelModel.GetInput("State"));
             try
             {
                 ((CommandRunner)(object)mirorelModel).eD(new AuthorizationUrl(), RequestParams);

@@ -63,7 +63,7 @@ namespace FacebookConnector
             CheckAppCredentials(Context, Connection);
             CountingMap<string, string> filters = Batch.BuildFilters(Query.GetStatement(), Parameters, base.Columns, false);
             ItemList<string> targets = Batch.GetSupportedFilterValues("target");
-            string nextPage = mirorelModel.wn("rows@next");
+            string nextPage = mirorelModel.GetInput("rows@next");
             if (!Strings.IsNullOrEmpty(nextPage) && nextPage.IndexOf("TargetList=") > -1)
             {
                 string paging = nextPage;
@@ -137,7 +137,7 @@ namespace FacebookConnector
         }
         private void CheckAppCredentials(IRequestContext model, ConnectionSession config)
         {
-            if(!Strings.IsNullOrEmpty(model.wn("IsApp")) && Strings.xj(model.wn("IsApp"), false))
+            if(!Strings.IsNullOrEmpty(model.GetInput("IsApp")) && Strings.xj(model.GetInput("IsApp"), false))
             {
                 if(Strings.IsNullOrEmpty(config.GetConnectionProperty("oauthclientid")) || Strings.IsNullOrEmpty(config.GetConnectionProperty("oauthclientsecret")))
                 {
@@ -147,11 +147,11 @@ namespace FacebookConnector
         }
         private void ApplyInputs(ConnectionSession config, IParameterBag folderInfo, CountingMap<string, string> entityData, IRequestContext model)
         {
-            string insightName = model.wn("insightname");
-            string period = model.wn("period");
+            string insightName = model.GetInput("insightname");
+            string period = model.GetInput("period");
             RequestParams.Set("InsightName", insightName);
             RequestParams.Set("Period", period);
-            RequestParams.Set("Target", model.wn("target"));
+            RequestParams.Set("Target", model.GetInput("target"));
             if (Strings.EqualsIgnoreCase(insightName, "POST_REACTIONS_BY_TYPE_TOTAL"))
             {
                 RequestParams.Set("Period", "lifetime");
@@ -193,7 +193,7 @@ namespace FacebookConnector
         private void WriteRows()
         {
             int rowNumber = 0;
-            bool removeUnderscores = Strings.xj(Context.wn("removeunderscores"), false);
+            bool removeUnderscores = Strings.xj(Context.GetInput("removeunderscores"), false);
             for (int i = 0; i < Rows.d(); i++)
             {
                 IResultRow row = (IResultRow)Rows.O(i);

@@ -26,7 +26,7 @@ namespace FacebookConnector
 
 			requestContext = context;
 
-			string source = context.wn("Source");
+			string source = context.GetInput("Source");
 
 			if (Strings.IsNullOrEmpty(source))
 
@@ -36,7 +36,7 @@ namespace FacebookConnector
 
 			}
 
-			MediaType = context.wn("MediaType");
+			MediaType = context.GetInput("MediaType");
 
 			if (Strings.IsNullOrEmpty(MediaType))
 
@@ -55,7 +55,7 @@ namespace FacebookConnector
 
 			string url = (Strings.EqualsIgnoreCase(MediaType, "videos") ? "https://graph-video.facebook.com/v{0}/" : "https://graph.facebook.com/v{0}/");
 
-			string target = context.wn("Target");
+			string target = context.GetInput("Target");
 
 			if (Strings.IsNullOrEmpty(target))
 
@@ -65,7 +65,7 @@ namespace FacebookConnector
 
 			}
 
-			url = string.Format(url, context.wn("Version")) + target + "/" + MediaType + "?access_token=" + context.wn("AccessToken");
+			url = string.Format(url, context.GetInput("Version")) + target + "/" + MediaType + "?access_token=" + context.GetInput("AccessToken");
 
 			if (IsLocalPath(source))
 
@@ -133,7 +133,7 @@ namespace FacebookConnector
 
 			}
 
-			string caption = context.wn("caption");
+			string caption = context.GetInput("caption");
 
 			if (!Strings.IsNullOrEmpty(caption))
 
@@ -147,13 +147,13 @@ namespace FacebookConnector
 
 			{
 
-				bool published = Strings.xj(context.wn("published"), true);
+				bool published = Strings.xj(context.GetInput("published"), true);
 
 				AddFormField("published", published + "");
 
 			}
 
-			string description = context.wn("description");
+			string description = context.GetInput("description");
 
 			if (!Strings.IsNullOrEmpty(description))
 
@@ -163,7 +163,7 @@ namespace FacebookConnector
 
 			}
 
-			string title = context.wn("title");
+			string title = context.GetInput("title");
 
 			if (!Strings.IsNullOrEmpty(title))
 

@@ -37,9 +37,9 @@ namespace FacebookConnector
 
 			string url = "";
 
-			string @object = context.wn("Target");
+			string @object = context.GetInput("Target");
 
-			url = string.Format("https://graph.facebook.com/v{0}/", context.wn("Version")) + @object + "/" + context.wn("ID") + "/?";
+			url = string.Format("https://graph.facebook.com/v{0}/", context.GetInput("Version")) + @object + "/" + context.GetInput("ID") + "/?";
 
 			string postdata = "";
 

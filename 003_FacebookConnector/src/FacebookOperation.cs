@@ -36,9 +36,9 @@ namespace FacebookConnector {
 			for (i = 0; i < Columns.x(); i++) {
 				RequestParams.wK(Columns.u(i));
 			}
-			if (!(Strings.IsNullOrEmpty(context.wn("defaultid"))))
+			if (!(Strings.IsNullOrEmpty(context.GetInput("defaultid"))))
 			{
-				this.RequestParams.Set("ID", context.wn("defaultid"));
+				this.RequestParams.Set("ID", context.GetInput("defaultid"));
 			}
 
 			ResumeParams = Context.iX();
@@ -73,9 +73,9 @@ namespace FacebookConnector {
 				Target = "foo";
 			}
 
-			if (!(Strings.IsNullOrEmpty(context.wn("offset"))))
+			if (!(Strings.IsNullOrEmpty(context.GetInput("offset"))))
 			{
-				this.RequestParams.Set("Offset", context.wn("offset"));
+				this.RequestParams.Set("Offset", context.GetInput("offset"));
 			}
 
 			// The row limit becomes the page limit only when there is no criteria or enhanced SQL
@@ -84,7 +84,7 @@ namespace FacebookConnector {
 			{
 				ReadRowLimit();
 				if (RowLimit > 0) {
-					SetLimit(Context.wn("RelationType"), RowLimit);
+					SetLimit(Context.GetInput("RelationType"), RowLimit);
 				}
 			}
 
@@ -92,7 +92,7 @@ namespace FacebookConnector {
 			// it only fills an empty limit.
 			if (!(Strings.IsNullOrEmpty(Connection.GetConnectionProperty("Pagesize"))))
 			{
-				SetLimit(Context.wn("RelationType"), Connection.S("Pagesize", 0));
+				SetLimit(Context.GetInput("RelationType"), Connection.S("Pagesize", 0));
 			}
 
 			PrepareRelation(authenticateAsPage, where);
@@ -126,10 +126,10 @@ namespace FacebookConnector {
 		/// </summary>
 		protected internal bool TryReadNextPage(IParameterBag d) {
 			bool retVal = false;
-			if(!(Strings.IsNullOrEmpty(Context.wn("rows@next"))))
+			if(!(Strings.IsNullOrEmpty(Context.GetInput("rows@next"))))
 			{
 				string _nn;
-				_nn = Context.wn("rows@next");
+				_nn = Context.GetInput("rows@next");
 				if(!(Strings.IsNullOrEmpty(_nn) || !_nn.Contains("TargetList="))) {
 					// The cut happens only when '|' is past position 0; a leading '|' keeps the
 					// whole string.
@@ -169,7 +169,7 @@ namespace FacebookConnector {
 		/// </summary>
 		private static void ApplySubRepeatPath(IRequestContext h, CountingMap<string, string> p, IParameterBag q, FacebookFilterBuilder r) {
 
-			string subrepeatpath = h.wn("SubRepeatPath");
+			string subrepeatpath = h.GetInput("SubRepeatPath");
 
 			if (!(Strings.IsNullOrEmpty(subrepeatpath) || !(subrepeatpath.IndexOf("col.")>-1)))
 			{
@@ -207,9 +207,9 @@ namespace FacebookConnector {
 		/// </summary>
 		private void ValidateTarget() {
 			string targetrequired =  "";
-			if (!(Strings.IsNullOrEmpty(Context.wn("targetrequired"))))
+			if (!(Strings.IsNullOrEmpty(Context.GetInput("targetrequired"))))
 			{
-				targetrequired = Context.wn("targetrequired");
+				targetrequired = Context.GetInput("targetrequired");
 			}
 
 			if (!(!Strings.IsNullOrEmpty(AccessTokenHelper.b(Connection))))
@@ -299,11 +299,11 @@ namespace FacebookConnector {
 		/// </summary>
 		private void PrepareRelation(string authenticateAsPage, CountingMap<string, string> p) {
 			string RelationType =  "";
-			if (!(Strings.IsNullOrEmpty (Context.wn ("RelationType")))) {
-				RelationType = Context.wn ("RelationType");
+			if (!(Strings.IsNullOrEmpty (Context.GetInput ("RelationType")))) {
+				RelationType = Context.GetInput ("RelationType");
 			}
 
-			if (!(Strings.IsNullOrEmpty (Context.wn ("operationname")) || !Context.wn ("operationname").Equals ("facebookSearch")))
+			if (!(Strings.IsNullOrEmpty (Context.GetInput ("operationname")) || !Context.GetInput ("operationname").Equals ("facebookSearch")))
 			{
 				ActiveRequest = new EntityGet();
 			}
@@ -489,9 +489,9 @@ namespace FacebookConnector {
 				targets.Add(Connection.GetConnectionProperty("oauthclientid"));
 			}
 
-			if (!(Strings.IsNullOrEmpty(Context.wn("business"))))
+			if (!(Strings.IsNullOrEmpty(Context.GetInput("business"))))
 			{
-				this.RequestParams.Set("business", Context.wn("business"));
+				this.RequestParams.Set("business", Context.GetInput("business"));
 			}
 		}
 

@@ -30,17 +30,17 @@ namespace FacebookConnector
     public void Execute(IRequestContext context) {
         Begin(context);
         string V;
-        bool flag = Strings.IsNullOrEmpty(context.wn("CallbackUrl"));
+        bool flag = Strings.IsNullOrEmpty(context.GetInput("CallbackUrl"));
         if (!flag) {
             // A trailing slash is added to the callback so it matches the redirect registered with
             // Facebook.
-            V = ReportRequestBase.EnsureTrailingSlash(context.wn("CallbackUrl"));
+            V = ReportRequestBase.EnsureTrailingSlash(context.GetInput("CallbackUrl"));
             this.RequestParams.Set("callback_url", V);
         }
-        this.RequestParams.Set("auth_type", context.wn("AuthType"));
-        flag = Strings.IsNullOrEmpty(context.wn("Permissions"));
+        this.RequestParams.Set("auth_type", context.GetInput("AuthType"));
+        flag = Strings.IsNullOrEmpty(context.GetInput("Permissions"));
         if (!flag) {
-            this.RequestParams.Set("Scope", context.wn("Permissions"));
+            this.RequestParams.Set("Scope", context.GetInput("Permissions"));
         } else {
             flag = Strings.IsNullOrEmpty(Connection.GetConnectionProperty("Permissions"));
             if (!flag) {
@@ -56,7 +56,7 @@ namespace FacebookConnector
                 }
             }
         }
-        this.RequestParams.Set("state", context.wn("State"));
+        this.RequestParams.Set("state", context.GetInput("State"));
         // The fixed state and callback are used when client_id is the placeholder value or the
         // callback is already the default one.
         flag = !Strings.EqualsIgnoreCase("YOUR_FACEBOOK_APP_ID", this.RequestParams.GetValue("client_id")) && !Strings.EqualsIgnoreCase("https://oauth.example/oauth/", this.RequestParams.GetValue("callback_url"));

@@ -24,14 +24,14 @@ namespace FacebookConnector
             LoadColumns();
             ValidateInputs(Context, Connection);
             RequestParams.Set("Target", Target);
-            bool isReportSchedule = "adreportschedules".Equals(model.wn("relationtype"));
+            bool isReportSchedule = "adreportschedules".Equals(model.GetInput("relationtype"));
             if (isReportSchedule)
             {
-                RequestParams.Set("target", model.wn("accountid"));
+                RequestParams.Set("target", model.GetInput("accountid"));
             }
             else
             {
-                bool isFeedWithoutTarget = ("feed".Equals(model.wn("relationtype")) && Strings.IsNullOrEmpty(Target));
+                bool isFeedWithoutTarget = ("feed".Equals(model.GetInput("relationtype")) && Strings.IsNullOrEmpty(Target));
                 if (isFeedWithoutTarget)
                 {
                     RequestParams.Set("Target", "me");
@@ -55,14 +55,14 @@ namespace FacebookConnector
         {
             bool targetRequired = false;
             string target;
-            if (!Strings.IsNullOrEmpty(mirorelModel.wn("targetrequired")))
+            if (!Strings.IsNullOrEmpty(mirorelModel.GetInput("targetrequired")))
             {
-                targetRequired = Strings.xj(mirorelModel.wn("targetrequired"), false);
+                targetRequired = Strings.xj(mirorelModel.GetInput("targetrequired"), false);
             }
             target = AccessTokenHelper.G(mirorelModel, config);
-            if (Strings.IsNullOrEmpty(target) && !Strings.IsNullOrEmpty(mirorelModel.wn("defaulttarget")))
+            if (Strings.IsNullOrEmpty(target) && !Strings.IsNullOrEmpty(mirorelModel.GetInput("defaulttarget")))
             {
-                target = mirorelModel.wn("defaulttarget");
+                target = mirorelModel.GetInput("defaulttarget");
             }
             if (Strings.IsNullOrEmpty(AccessTokenHelper.b(config)))
             {
@@ -72,7 +72,7 @@ namespace FacebookConnector
             {
                 throw MessageLocalizer.CreateException("InsertOperationException", "A target must be specified to perform this operation.", new object[0]);
             }
-            if ("adreportschedules".Equals(mirorelModel.wn("relationtype")) && Strings.IsNullOrEmpty(mirorelModel.wn("accountid")))
+            if ("adreportschedules".Equals(mirorelModel.GetInput("relationtype")) && Strings.IsNullOrEmpty(mirorelModel.GetInput("accountid")))
             {
                 throw MessageLocalizer.CreateException("InsertOperationException", "You must specify an AdAccountId to schedule a report.", new object[0]);
             }

@@ -99,11 +99,11 @@ namespace FacebookConnector
     {
       // The name is lower-cased for the request parameters and upper-cased below for the title and
       // the enum lookup. "Api_Calls" becomes "api_calls" here and "API_CALLS" below.
-      string tableName = context.wn("InsightName").ToLower();
-      string target = context.wn("Target");
-      string description = context.wn("Description");
-      string endDate = context.wn("ToDateTime");
-      string startDate = context.wn("FromDateTime");
+      string tableName = context.GetInput("InsightName").ToLower();
+      string target = context.GetInput("Target");
+      string description = context.GetInput("Description");
+      string endDate = context.GetInput("ToDateTime");
+      string startDate = context.GetInput("FromDateTime");
 
       // This is stored before the name is upper-cased, so the request carries the lower-case form.
       RequestParams.Set("InsightName", tableName);
@@ -197,7 +197,7 @@ namespace FacebookConnector
     /// </summary>
     private void WriteSchemaFile(string source, IRequestContext context)
     {
-      string insightName = context.wn("InsightName").ToUpper();
+      string insightName = context.GetInput("InsightName").ToUpper();
       // Any character that Path.GetInvalidFileNameChars lists is rejected, so path separators
       // cannot move the file out of the folder.
       if (insightName.IndexOfAny(Path.GetInvalidFileNameChars()) >= 0)

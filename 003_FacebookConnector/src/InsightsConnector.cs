@@ -38,14 +38,14 @@ namespace FacebookConnector {
       /// </summary>
       public void Execute(IRequestContext pLstInputs) {
             this.requestContext = pLstInputs;
-            var isAppConnection = Strings.xj(pLstInputs.wn("IsApp"), false);
-            var isVideo = Strings.xj(pLstInputs.wn("IsVideo"), false);
+            var isAppConnection = Strings.xj(pLstInputs.GetInput("IsApp"), false);
+            var isVideo = Strings.xj(pLstInputs.GetInput("IsVideo"), false);
             
-            var s = pLstInputs.wn("URL");
+            var s = pLstInputs.GetInput("URL");
             if(Strings.IsNullOrEmpty(s)){
-              string id = pLstInputs.wn("ID");
+              string id = pLstInputs.GetInput("ID");
               if(Strings.IsNullOrEmpty(id)){
-                if(Strings.IsNullOrEmpty(pLstInputs.wn("Target")) || Strings.IsNullOrEmpty(pLstInputs.wn("Period")) || Strings.IsNullOrEmpty(pLstInputs.wn("InsightName"))){
+                if(Strings.IsNullOrEmpty(pLstInputs.GetInput("Target")) || Strings.IsNullOrEmpty(pLstInputs.GetInput("Period")) || Strings.IsNullOrEmpty(pLstInputs.GetInput("InsightName"))){
                   throw MessageLocalizer.CreateException("GetInsightException", "To retrieve an insights, you must specify the target, insight name, and period.", new object[0]);
                 }
                 string pth = "/insights";
@@ -55,35 +55,35 @@ namespace FacebookConnector {
                 }else if(isVideo){
                   pth = "/video_insights";
                 }
-                id = pLstInputs.wn("Target") + pth;
+                id = pLstInputs.GetInput("Target") + pth;
               }
               var query = new NameValueTable();
-              if(!Strings.IsNullOrEmpty(pLstInputs.wn("InsightName"))){
-                query.O("metric",pLstInputs.wn("InsightName"));
+              if(!Strings.IsNullOrEmpty(pLstInputs.GetInput("InsightName"))){
+                query.O("metric",pLstInputs.GetInput("InsightName"));
               }
-              if(!Strings.IsNullOrEmpty(pLstInputs.wn("Period"))){
-                query.O("period",pLstInputs.wn("Period"));
+              if(!Strings.IsNullOrEmpty(pLstInputs.GetInput("Period"))){
+                query.O("period",pLstInputs.GetInput("Period"));
               }
               // Both ends of the date range pass through NormalizeId before being sent as since
               // and until.
-              if(!Strings.IsNullOrEmpty(pLstInputs.wn("Fromdatetime"))){
-                query.O("since", NormalizeId(pLstInputs.wn("Fromdatetime")));
+              if(!Strings.IsNullOrEmpty(pLstInputs.GetInput("Fromdatetime"))){
+                query.O("since", NormalizeId(pLstInputs.GetInput("Fromdatetime")));
                 
               }
-              if(!Strings.IsNullOrEmpty(pLstInputs.wn("ToDateTime"))){
-                query.O("until", NormalizeId(pLstInputs.wn("ToDateTime")));
+              if(!Strings.IsNullOrEmpty(pLstInputs.GetInput("ToDateTime"))){
+                query.O("until", NormalizeId(pLstInputs.GetInput("ToDateTime")));
                 
               }
               // A query string is added only when there is at least one parameter, which keeps
               // BuildQueryString from running on an empty set.
               if(query.G() > 0){
-                s = string.Format("https://graph.facebook.com/v{0}/", pLstInputs.wn("Version")) + id + "/?" + BuildQueryString(query);
+                s = string.Format("https://graph.facebook.com/v{0}/", pLstInputs.GetInput("Version")) + id + "/?" + BuildQueryString(query);
               }else {
-                s = string.Format("https://graph.facebook.com/v{0}/", pLstInputs.wn("Version")) + id;
+                s = string.Format("https://graph.facebook.com/v{0}/", pLstInputs.GetInput("Version")) + id;
               }
             }
-            String accessToken = pLstInputs.wn("AccessToken");
-            String secret = pLstInputs.wn("client_secret");
+            String accessToken = pLstInputs.GetInput("AccessToken");
+            String secret = pLstInputs.GetInput("client_secret");
             // Skips the token when the URL already has one, such as a paging link; the ? or &
             // choice keeps the query well-formed.
             if(s.IndexOf("access_token=") < 0 && !Strings.IsNullOrEmpty(accessToken)){
@@ -93,7 +93,7 @@ namespace FacebookConnector {
             
             // The proof is on by default and needs both the access token and the secret. It is an
             // HMAC-SHA256 of the token keyed by the secret.
-            if(!Strings.IsNullOrEmpty(accessToken) && !Strings.IsNullOrEmpty(secret) && Strings.xj(pLstInputs.wn("UseAppsecretProof"),true)){
+            if(!Strings.IsNullOrEmpty(accessToken) && !Strings.IsNullOrEmpty(secret) && Strings.xj(pLstInputs.GetInput("UseAppsecretProof"),true)){
                 try{//Proof
                     var appsecret_proof = Strings.wy(global::CryptoHelper.b(CryptoHelper.ComputeHmacSha256(Strings.LA(accessToken),Strings.LA(secret)), 8));
                     // Always appended with &, which relies on the URL already holding a ? by this

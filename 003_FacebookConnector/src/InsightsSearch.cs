@@ -16,23 +16,23 @@ namespace FacebookConnector
         /// </summary>
         public void Execute(IRequestContext context) {
             requestContext = context;
-            string method = context.wn("Method");
+            string method = context.GetInput("Method");
             bool skip = Strings.IsNullOrEmpty(method) || !method.Equals("POST");
             if (!skip) {
                 SetJsonRoot("/json");
             } else {
                 SetJsonRoot("/json/data");
-                bool noExtraXPaths = Strings.IsNullOrEmpty(context.wn("ExtraXPaths"));
+                bool noExtraXPaths = Strings.IsNullOrEmpty(context.GetInput("ExtraXPaths"));
                 if (!noExtraXPaths) {
                     // ExtraXPaths is a comma-separated list. Each entry is added as an entity path
                     // next to the main root.
-                    string[] extraXPaths = Strings.Dc(context.wn("ExtraXPaths"), true, ",");
+                    string[] extraXPaths = Strings.Dc(context.GetInput("ExtraXPaths"), true, ",");
                     foreach (string extraXPath in extraXPaths) {
                         AddEntityPath(extraXPath);
                     }
                 }
                 // As in the relation search, accounts skips the sub-repeat paths.
-                bool hasSubRepeatPaths = context.iZ("SubRepeatPath") > 0 && !context.wn("RelationType").Equals("accounts");
+                bool hasSubRepeatPaths = context.iZ("SubRepeatPath") > 0 && !context.GetInput("RelationType").Equals("accounts");
                 if (hasSubRepeatPaths) {
                     int count = context.iZ("SubRepeatPath");
                     int index = 0;
@@ -46,27 +46,27 @@ namespace FacebookConnector
             }
             // ReportRunId takes precedence over Target. When it is set, the request goes to the
             // report run's own insights.
-            string target = context.wn("ReportRunId");
+            string target = context.GetInput("ReportRunId");
             skip = !Strings.IsNullOrEmpty(target);
             if (!skip) {
-                target = context.wn("Target");
+                target = context.GetInput("Target");
             }
-            string url = context.wn("URL");
+            string url = context.GetInput("URL");
             skip = !Strings.IsNullOrEmpty(url);
             if (!skip) {
-                url = string.Format("https://graph.facebook.com/v{0}/", (object)context.wn("Version")) + target + "/";
+                url = string.Format("https://graph.facebook.com/v{0}/", (object)context.GetInput("Version")) + target + "/";
                 // When ReportRunId is set, AppendInsightsParameters adds nothing after
                 // "insights?". The report run already fixes the filters and columns.
                 url = this.AppendInsightsParameters(context, url);
             }
-            string accessToken = context.wn("AccessToken");
-            string clientSecret = context.wn("client_secret");
+            string accessToken = context.GetInput("AccessToken");
+            string clientSecret = context.GetInput("client_secret");
             // A URL that already has an access_token, such as a paging link, is left unchanged.
             skip = url.IndexOf("access_token=") >= 0 || Strings.IsNullOrEmpty(accessToken);
             if (!skip) {
                 url = url + "&access_token=" + Strings.vR(accessToken);
             }
-            skip = Strings.IsNullOrEmpty(accessToken) || Strings.IsNullOrEmpty(clientSecret) || !Strings.xj(context.wn("UseAppsecretProof"), true);
+            skip = Strings.IsNullOrEmpty(accessToken) || Strings.IsNullOrEmpty(clientSecret) || !Strings.xj(context.GetInput("UseAppsecretProof"), true);
             if (!skip) {
                 {
                     try {
@@ -89,16 +89,16 @@ namespace FacebookConnector
         /// </summary>
         public string AppendInsightsParameters(IRequestContext context, string url) {
             url = url + "insights?";
-            bool skip = !Strings.IsNullOrEmpty(context.wn("ReportRunId"));
+            bool skip = !Strings.IsNullOrEmpty(context.GetInput("ReportRunId"));
             if (!skip) {
                 int limit = 50;
-                skip = Strings.IsNullOrEmpty(context.wn("Limit"));
+                skip = Strings.IsNullOrEmpty(context.GetInput("Limit"));
                 if (!skip) {
                     {
                         try {
                             // A Limit that does not parse is ignored, and the default of 50 is
                             // used.
-                            limit = int.Parse(context.wn("Limit"));
+                            limit = int.Parse(context.GetInput("Limit"));
                         } catch (Exception) {
                         }
                     }
@@ -111,68 +111,68 @@ namespace FacebookConnector
                 } else {
                     url = url + "&limit=50";
                 }
-                skip = Strings.IsNullOrEmpty(context.wn("Breakdowns"));
+                skip = Strings.IsNullOrEmpty(context.GetInput("Breakdowns"));
                 if (!skip) {
                     // Breakdowns, ActionBreakdowns, Level and ActionAttributionWindows are sent
                     // without encoding, unlike Fields and Filter. Comma lists therefore reach the
                     // URL as they were typed.
-                    url = url + "&breakdowns=" + context.wn("Breakdowns");
+                    url = url + "&breakdowns=" + context.GetInput("Breakdowns");
                 }
-                skip = Strings.IsNullOrEmpty(context.wn("ActionBreakdowns"));
+                skip = Strings.IsNullOrEmpty(context.GetInput("ActionBreakdowns"));
                 if (!skip) {
-                    url = url + "&action_breakdowns=" + context.wn("ActionBreakdowns");
+                    url = url + "&action_breakdowns=" + context.GetInput("ActionBreakdowns");
                 }
-                skip = Strings.IsNullOrEmpty(context.wn("Level"));
+                skip = Strings.IsNullOrEmpty(context.GetInput("Level"));
                 if (!skip) {
-                    url = url + "&level=" + context.wn("Level");
+                    url = url + "&level=" + context.GetInput("Level");
                 }
-                skip = Strings.IsNullOrEmpty(context.wn("ActionAttributionWindows"));
+                skip = Strings.IsNullOrEmpty(context.GetInput("ActionAttributionWindows"));
                 if (!skip) {
-                    url = url + "&action_attribution_windows=" + context.wn("ActionAttributionWindows");
+                    url = url + "&action_attribution_windows=" + context.GetInput("ActionAttributionWindows");
                 }
-                skip = Strings.IsNullOrEmpty(context.wn("Fromdatetime"));
+                skip = Strings.IsNullOrEmpty(context.GetInput("Fromdatetime"));
                 if (!skip) {
-                    url = url + "&since=" + NormalizeId(context.wn("Fromdatetime"));
+                    url = url + "&since=" + NormalizeId(context.GetInput("Fromdatetime"));
                 }
-                skip = Strings.IsNullOrEmpty(context.wn("ToDateTime"));
+                skip = Strings.IsNullOrEmpty(context.GetInput("ToDateTime"));
                 if (!skip) {
-                    url = url + "&until=" + NormalizeId(context.wn("ToDateTime"));
+                    url = url + "&until=" + NormalizeId(context.GetInput("ToDateTime"));
                 }
-                skip = Strings.IsNullOrEmpty(context.wn("Offset"));
+                skip = Strings.IsNullOrEmpty(context.GetInput("Offset"));
                 if (!skip) {
-                    url = url + "&offset=" + NormalizeId(context.wn("Offset"));
+                    url = url + "&offset=" + NormalizeId(context.GetInput("Offset"));
                 }
-                skip = Strings.IsNullOrEmpty(context.wn("Fields"));
+                skip = Strings.IsNullOrEmpty(context.GetInput("Fields"));
                 if (!skip) {
-                    url = url + "&fields=" + Strings.vR(context.wn("Fields"));
+                    url = url + "&fields=" + Strings.vR(context.GetInput("Fields"));
                 }
-                skip = Strings.IsNullOrEmpty(context.wn("Filter"));
+                skip = Strings.IsNullOrEmpty(context.GetInput("Filter"));
                 if (!skip) {
-                    url = url + "&filtering=" + Strings.vR(context.wn("Filter"));
+                    url = url + "&filtering=" + Strings.vR(context.GetInput("Filter"));
                 }
-                skip = Strings.IsNullOrEmpty(context.wn("TimeInterval"));
+                skip = Strings.IsNullOrEmpty(context.GetInput("TimeInterval"));
                 if (!skip) {
                     // TimeInterval is a JSON-like object and is URL-encoded as a whole. For
                     // example, {since, until} becomes one encoded value.
-                    url = url + "&time_range=" + Strings.vR(context.wn("TimeInterval"));
+                    url = url + "&time_range=" + Strings.vR(context.GetInput("TimeInterval"));
                 }
-                skip = Strings.IsNullOrEmpty(context.wn("TimeIncrement"));
+                skip = Strings.IsNullOrEmpty(context.GetInput("TimeIncrement"));
                 if (!skip) {
-                    url = url + "&time_increment=" + Strings.vR(context.wn("TimeIncrement"));
+                    url = url + "&time_increment=" + Strings.vR(context.GetInput("TimeIncrement"));
                 }
-                skip = Strings.IsNullOrEmpty(context.wn("DatePreset"));
+                skip = Strings.IsNullOrEmpty(context.GetInput("DatePreset"));
                 if (!skip) {
-                    url = url + "&date_preset=" + Strings.vR(context.wn("DatePreset"));
+                    url = url + "&date_preset=" + Strings.vR(context.GetInput("DatePreset"));
                 }
-                skip = Strings.IsNullOrEmpty(context.wn("ExtraUrlParameters"));
+                skip = Strings.IsNullOrEmpty(context.GetInput("ExtraUrlParameters"));
                 if (!skip) {
                     // As with the relation search, a missing leading "&" is added before the extra
                     // parameters.
-                    skip = context.wn("ExtraUrlParameters").StartsWith("&");
+                    skip = context.GetInput("ExtraUrlParameters").StartsWith("&");
                     if (!skip) {
                         url = url + "&";
                     }
-                    url = url + context.wn("ExtraUrlParameters");
+                    url = url + context.GetInput("ExtraUrlParameters");
                 }
             }
             string result = url;

@@ -46,23 +46,23 @@ namespace FacebookConnector {
             oauthUtils.V("2.0");
             // Without an explicit version the token endpoint falls back to 2.2, so both the auth
             // request and the exchange go to the same versioned URL.
-            string version = !Strings.IsNullOrEmpty(pLstInputs.wn("version")) ? pLstInputs.wn("version") : "2.2";
+            string version = !Strings.IsNullOrEmpty(pLstInputs.GetInput("version")) ? pLstInputs.GetInput("version") : "2.2";
             oauthUtils.F(string.Format("https://graph.facebook.com/v{0}/oauth/access_token", version));
             oauthUtils.Fu("Facebook Authorization Successful!");
             oauthUtils.Fn("Facebook Authorization Failed!");
             // Upper-cased so "app", "App" and "APP" all select app mode; anything else, including
             // an empty value, means web mode.
-            string authmode = Strings.xU(pLstInputs.wn("AuthMode"), "Web").ToUpper();
+            string authmode = Strings.xU(pLstInputs.GetInput("AuthMode"), "Web").ToUpper();
             String oauthtokenstring = "";
-            if(!Strings.IsNullOrEmpty(pLstInputs.wn("state"))){
-              oauthUtils.rc().O("state", pLstInputs.wn("state"));
+            if(!Strings.IsNullOrEmpty(pLstInputs.GetInput("state"))){
+              oauthUtils.rc().O("state", pLstInputs.GetInput("state"));
             }
             try {
               // App mode builds the authorization URL and listens locally; when no callback_url is
               // given it falls back to a fixed localhost port.
               if(authmode.Equals("APP")){
                 AuthorizationUrl.BuildAuthorizationUrl(oauthUtils, pLstInputs);
-                if(Strings.IsNullOrEmpty(pLstInputs.wn("callback_url"))){
+                if(Strings.IsNullOrEmpty(pLstInputs.GetInput("callback_url"))){
                   oauthUtils.C("http://localhost:33333/");
                 }
                 AuthFlow.u(oauthUtils, pLstInputs, true, 1);
@@ -84,12 +84,12 @@ namespace FacebookConnector {
               expires = int.Parse(((string)oauthUtils.rc().M("expires")));
             }
             // Only tokens expiring within one day (3600 * 24 = 86400 seconds) are extended.
-            if(!Strings.IsNullOrEmpty(pLstInputs.wn("Extend_Access_Token")) && expires < 3600 * 24){  // Need to extend access token
-              string extend_access_token = pLstInputs.wn("Extend_Access_Token").ToLower();
+            if(!Strings.IsNullOrEmpty(pLstInputs.GetInput("Extend_Access_Token")) && expires < 3600 * 24){  // Need to extend access token
+              string extend_access_token = pLstInputs.GetInput("Extend_Access_Token").ToLower();
               // Accepts "true", "t" or "1" without regard to case; the exchange also needs both
               // client_id and client_secret.
               if((extend_access_token.Equals("true") || extend_access_token.Equals("t") || extend_access_token.Equals("1")) 
-                    && !Strings.IsNullOrEmpty(pLstInputs.wn("client_id")) && !Strings.IsNullOrEmpty(pLstInputs.wn("client_secret"))){
+                    && !Strings.IsNullOrEmpty(pLstInputs.GetInput("client_id")) && !Strings.IsNullOrEmpty(pLstInputs.GetInput("client_secret"))){
                 var request = new HttpRequest(pLstInputs.iK());
                 request.Pn("application/x-www-form-urlencoded");
                 request.GT(string.Format("https://graph.facebook.com/v{0}/oauth/access_token", version));

@@ -11,10 +11,10 @@ namespace FacebookConnector
         public void Execute(IRequestContext mirorelModel)
         {
             Begin(mirorelModel);
-            RequestParams.Set("AccessToken", mirorelModel.wn("oauthrefreshtoken"));
+            RequestParams.Set("AccessToken", mirorelModel.GetInput("oauthrefreshtoken"));
             new TestConnectionOperation().TestConnection(mirorelModel, RequestParams);
-            mirorelModel.eB("oauthrefreshtoken", mirorelModel.wn("oauthrefreshtoken"));
-            mirorelModel.eB("oauthaccesstoken", mirorelModel.wn("oauthrefreshtoken"));
+            mirorelModel.eB("oauthrefreshtoken", mirorelModel.GetInput("oauthrefreshtoken"));
+            mirorelModel.eB("oauthaccesstoken", mirorelModel.GetInput("oauthrefreshtoken"));
             mirorelModel.eB("expiresin", "" + 2592000);
             mirorelModel.iU();
         }

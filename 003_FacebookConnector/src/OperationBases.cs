@@ -36,13 +36,13 @@ namespace FacebookConnector {
     public string GetRequiredInput(string b, IRequestContext c) {
       string ret;
 
-      if( Strings.IsNullOrEmpty( c.wn( b ) ) ) {
+      if( Strings.IsNullOrEmpty( c.GetInput( b ) ) ) {
         throw MessageLocalizer.CreateException( "CoreException","The input {0} is required for this operation.", b);
         
 
       }
 
-      ret = c.wn(b); return  ret;
+      ret = c.GetInput(b); return  ret;
     }
     
     public void CollectOutput(IRequestContext b){
@@ -56,7 +56,7 @@ namespace FacebookConnector {
   abstract class ReadOperationBase : InsightsOperationBase {
   	
   	public String BuildUrl (IRequestContext c,String id){
-  		String urlGenerated = String.Format(@"https://graph.facebook.com/v{0}/",c.wn("Version"));
+  		String urlGenerated = String.Format(@"https://graph.facebook.com/v{0}/",c.GetInput("Version"));
   		if ( id.IndexOf(",") == -1 ){
   			urlGenerated = urlGenerated + id + "/?";
   		}else {
@@ -72,13 +72,13 @@ namespace FacebookConnector {
   	}
   	
   	public String BuildMeUrl(IRequestContext c){
-  		String urlGenerated = String.Format(@"https://graph.facebook.com/v{0}/me/",c.wn("Version"));
+  		String urlGenerated = String.Format(@"https://graph.facebook.com/v{0}/me/",c.GetInput("Version"));
   		return urlGenerated;
   	}
   	
   	
 		public void ExecuteRead (IRequestContext b, string c) {
-  		String versionUrl = b.wn("URL");
+  		String versionUrl = b.GetInput("URL");
   		if (Strings.IsNullOrEmpty(versionUrl)){
   			if ( c.Equals("GET")){
   				versionUrl = BuildUrl(b,GetRequiredInput("ID", b));
@@ -86,12 +86,12 @@ namespace FacebookConnector {
   				versionUrl = BuildMeUrl(b);
   			}
   		}
-	    String token = b.wn("AccessToken");
-	    String secret = b.wn("client_secret");
+	    String token = b.GetInput("AccessToken");
+	    String secret = b.GetInput("client_secret");
 	    if ( !( versionUrl.IndexOf("access_token=") >= 0) && !Strings.IsNullOrEmpty(token)) {
 	      versionUrl = versionUrl + (versionUrl.IndexOf('?') == -1 ? "?" : "&") + "access_token=" + Strings.vR(token);
 	    }
-	    if ( !Strings.IsNullOrEmpty( token ) && !Strings.IsNullOrEmpty( secret ) && Strings.xj( b.wn("UseAppsecretProof"), true ) ) {
+	    if ( !Strings.IsNullOrEmpty( token ) && !Strings.IsNullOrEmpty( secret ) && Strings.xj( b.GetInput("UseAppsecretProof"), true ) ) {
 	      try {
 	        string proof = Strings.wy(global::CryptoHelper.b(CryptoHelper.ComputeHmacSha256(Strings.LA(token),Strings.LA(secret)),8));
 	        versionUrl = versionUrl + (versionUrl.IndexOf('?') == -1 ? "?" : "&") + "appsecret_proof=" + Strings.vR(proof);
@@ -106,8 +106,8 @@ namespace FacebookConnector {
   	
   	private string GetFieldsParameter (IRequestContext b) {
       string fields = "";
-      if (!Strings.IsNullOrEmpty(b.wn("Fields"))) {
-        fields = Strings.vR(b.wn("Fields"));
+      if (!Strings.IsNullOrEmpty(b.GetInput("Fields"))) {
+        fields = Strings.vR(b.GetInput("Fields"));
       }
       return fields;
     }
@@ -149,8 +149,8 @@ namespace FacebookConnector {
       //Real connection with new request //////////////////////
       HttpRequestWrapper req = new HttpRequestWrapper(reqbuilder);
       String method = "GET";
-      if (!Strings.IsNullOrEmpty(b.wn("Method"))) {
-         method = b.wn("Method");
+      if (!Strings.IsNullOrEmpty(b.GetInput("Method"))) {
+         method = b.GetInput("Method");
       }
 
       try {
@@ -188,8 +188,8 @@ namespace FacebookConnector {
 		    nameMappings.O("/json/data/paging/next","Nextpage");
             nameMappings.O("/json/paging/next","Nextpage");
       data.b(GraphApiClient.A);
-      if ( !Strings.IsNullOrEmpty(b.wn("AggregateFormat"))){
-      	data.I (b.wn("AggregateFormat"));
+      if ( !Strings.IsNullOrEmpty(b.GetInput("AggregateFormat"))){
+      	data.I (b.GetInput("AggregateFormat"));
       }
       
       NameValueTable aggregatePaths = new NameValueTable();
@@ -237,15 +237,15 @@ namespace FacebookConnector {
       GetRequiredInput("AccessToken",b); //Required
       
       HttpRequest reqbuilder = new HttpRequest(b.iK());
-      String url = String.Format(@"https://graph.facebook.com/v{0}/",b.wn("version")) + Strings.vR(b.wn("id"));
+      String url = String.Format(@"https://graph.facebook.com/v{0}/",b.GetInput("version")) + Strings.vR(b.GetInput("id"));
       
-      String token = b.wn("AccessToken");
-      String secret = b.wn("client_secret");
+      String token = b.GetInput("AccessToken");
+      String secret = b.GetInput("client_secret");
       
       if ( !( url.IndexOf("access_token=") >= 0) && !Strings.IsNullOrEmpty(token)) {
         url = url + "?access_token=" + Strings.vR(token);
       }
-      if ( !Strings.IsNullOrEmpty(token) && !Strings.IsNullOrEmpty( secret ) && Strings.xj( b.wn("UseAppsecretProof"), true ) ) {
+      if ( !Strings.IsNullOrEmpty(token) && !Strings.IsNullOrEmpty( secret ) && Strings.xj( b.GetInput("UseAppsecretProof"), true ) ) {
         try {
           String proof = Strings.wy(global::CryptoHelper.b(CryptoHelper.ComputeHmacSha256(Strings.LA(token),Strings.LA(secret)),8));
           url = url + "&appsecret_proof=" + Strings.vR(proof);
@@ -258,7 +258,7 @@ namespace FacebookConnector {
 		  try {
 		    string ret = new FormEncoder().d(req,"DELETE");
 		    if ( !ret.Trim().Equals("{\"success\":true}")){
-		    	throw MessageLocalizer.CreateException("DeleteEntityException", "Error attempting to delete Id {0}. {1}",b.wn("id"),ret);
+		    	throw MessageLocalizer.CreateException("DeleteEntityException", "Error attempting to delete Id {0}. {1}",b.GetInput("id"),ret);
 		    }
 
 		  }catch (Exception e) {
@@ -294,17 +294,17 @@ namespace FacebookConnector {
       GetRequiredInput("AccessToken",b);
       HttpRequest reqbuilder = new HttpRequest(b.iK());
       
-	  String token = b.wn("AccessToken");
-	  String secret = b.wn("client_secret");
+	  String token = b.GetInput("AccessToken");
+	  String secret = b.GetInput("client_secret");
       
-      String url = String.Format(@"https://graph.facebook.com/v{0}/",b.wn("Version")) + Strings.vR(b.wn("Target"))+"/likes";
+      String url = String.Format(@"https://graph.facebook.com/v{0}/",b.GetInput("Version")) + Strings.vR(b.GetInput("Target"))+"/likes";
       //Add in the token
       if ( !( url.IndexOf("access_token=") >= 0) && !Strings.IsNullOrEmpty(token)) {
         url = url + "?access_token=" + Strings.vR(token);
       }
       HttpRequestWrapper req = null;
       
-      if ( !Strings.IsNullOrEmpty(token) && !Strings.IsNullOrEmpty( secret ) && Strings.xj( b.wn("UseAppsecretProof"), true ) ) {
+      if ( !Strings.IsNullOrEmpty(token) && !Strings.IsNullOrEmpty( secret ) && Strings.xj( b.GetInput("UseAppsecretProof"), true ) ) {
         try {
           String proof = Strings.wy(global::CryptoHelper.b(CryptoHelper.ComputeHmacSha256(Strings.LA(token),Strings.LA(secret)),8));
           url = url + "&appsecret_proof=" + Strings.vR(proof);
@@ -317,7 +317,7 @@ namespace FacebookConnector {
       	req = new HttpRequestWrapper(reqbuilder);
       	string ret = new FormEncoder().d(req,"DELETE");
       	if ( !ret.Trim().Equals("{\"success\":true}")){
-      		throw MessageLocalizer.CreateException("DeleteLikeException", "Error attempting to unlike the target {0}. {1}",b.wn("target"),ret);
+      		throw MessageLocalizer.CreateException("DeleteLikeException", "Error attempting to unlike the target {0}. {1}",b.GetInput("target"),ret);
       	}
       } catch (Exception e) {
         throw new ConnectorException(e);
@@ -370,12 +370,12 @@ namespace FacebookConnector {
 
     public void ExecuteFormPost(IRequestContext b, String c) {
     	requestContext = b;
-		  String token = b.wn("AccessToken");
-		  String secret = b.wn("client_secret");
+		  String token = b.GetInput("AccessToken");
+		  String secret = b.GetInput("client_secret");
 	      if(!(c.IndexOf("access_token=") >= 0) && !Strings.IsNullOrEmpty(token)){
 	        c = c + "&access_token=" + Strings.vR(token);
 	      }
-	      if ( !Strings.IsNullOrEmpty(token) && !Strings.IsNullOrEmpty( secret ) && Strings.xj( b.wn("UseAppsecretProof") , true ) ) {
+	      if ( !Strings.IsNullOrEmpty(token) && !Strings.IsNullOrEmpty( secret ) && Strings.xj( b.GetInput("UseAppsecretProof") , true ) ) {
 	        try {
 	          String proof = Strings.wy(global::CryptoHelper.b(CryptoHelper.ComputeHmacSha256(Strings.LA(token),Strings.LA(secret)),8));
 	          c = c + "&appsecret_proof=" + Strings.vR(proof);
@@ -414,8 +414,8 @@ namespace FacebookConnector {
 		    NameValueTable errorMappings = new NameValueTable();
 	      	errorMappings.O("/json/error/message","errormessage");
 	      	data.b(GraphApiClient.A);
-	      	if ( !Strings.IsNullOrEmpty(b.wn("AggregateFormat"))){
-	      		data.I (b.wn("AggregateFormat"));
+	      	if ( !Strings.IsNullOrEmpty(b.GetInput("AggregateFormat"))){
+	      		data.I (b.GetInput("AggregateFormat"));
 	      	}
 	      
 	      	NameValueTable aggregatePaths = new NameValueTable();

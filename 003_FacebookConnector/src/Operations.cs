@@ -88,8 +88,8 @@ namespace FacebookConnector {
     public void Execute(IRequestContext b) {
 			
 			Configure(b,true);
-			var fileSource = b.wn("FileSource");
-			var url = b.wn("URL");
+			var fileSource = b.GetInput("FileSource");
+			var url = b.GetInput("URL");
 	
 			if ( Strings.IsNullOrEmpty(url) && Strings.IsNullOrEmpty(fileSource) ){
 				throw MessageLocalizer.CreateException("","Either the URL or the Filesource needs to be specified to upload {0}.","photos");
@@ -102,10 +102,10 @@ namespace FacebookConnector {
 				RequestParams.Set("Source",url);
 			}
 			
-			RequestParams.Set("Target",b.wn("Target"));
+			RequestParams.Set("Target",b.GetInput("Target"));
 			RequestParams.Set("MediaType","photos");
-			RequestParams.Set("caption",b.wn("caption"));
-			RequestParams.Set("published",b.wn("Publish"));
+			RequestParams.Set("caption",b.GetInput("caption"));
+			RequestParams.Set("published",b.GetInput("Publish"));
 			
 			b.eD(new FacebookMediaUploader(), RequestParams);
 			
@@ -122,8 +122,8 @@ namespace FacebookConnector {
     public void Execute(IRequestContext b) {
 			
 			Configure(b,true);
-			var fileSource = b.wn("FileSource");
-			var url = b.wn("URL");
+			var fileSource = b.GetInput("FileSource");
+			var url = b.GetInput("URL");
 	
 			if ( Strings.IsNullOrEmpty(url) && Strings.IsNullOrEmpty(fileSource) ){
 				throw MessageLocalizer.CreateException("","Either the URL or the Filesource needs to be specified to upload {0}.","videos");
@@ -136,10 +136,10 @@ namespace FacebookConnector {
 				RequestParams.Set("Source",url);
 			}
 			
-			RequestParams.Set("Target",b.wn("Target"));
+			RequestParams.Set("Target",b.GetInput("Target"));
 			RequestParams.Set("MediaType","videos");
-			RequestParams.Set("caption",b.wn("caption"));
-			RequestParams.Set("title",b.wn("title"));
+			RequestParams.Set("caption",b.GetInput("caption"));
+			RequestParams.Set("title",b.GetInput("title"));
 			
 			try {
 				b.eD(new FacebookMediaUploader(), RequestParams);

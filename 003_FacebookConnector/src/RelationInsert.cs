@@ -15,7 +15,7 @@ namespace FacebookConnector
         /// </summary>
         public void Execute(IRequestContext context) {
             requestContext = context;
-            string relationType = context.wn("RelationType");
+            string relationType = context.GetInput("RelationType");
             // likes can be posted with no fields. Any other relation needs at least one field, and
             // the FieldName, Fieldvalue and FieldType counts must all be equal so that the
             // index-paired reads stay in range.
@@ -25,10 +25,10 @@ namespace FacebookConnector
             }
             SetResultRoot("/json");
             string url = "";
-            string target = context.wn("Target");
+            string target = context.GetInput("Target");
             // The URL ends in "/?" and the fields travel in the form body rather than the query
             // string.
-            url = string.Format("https://graph.facebook.com/v{0}/", (object)context.wn("Version")) + target + "/" + relationType + "/?";
+            url = string.Format("https://graph.facebook.com/v{0}/", (object)context.GetInput("Version")) + target + "/" + relationType + "/?";
             ProviderDateTime dateTime = new ProviderDateTime();
             {
                 try {

@@ -18,23 +18,23 @@ namespace FacebookConnector
             requestContext = context;
             // RelationType is compared with Equals on the instance, so a null value throws here.
             // The comparisons are case-sensitive, so "Stats" falls through to the generic branch.
-            bool isStats = context.wn("RelationType").Equals("stats");
+            bool isStats = context.GetInput("RelationType").Equals("stats");
             if (isStats) {
                 SetJsonRoot("/json");
-            } else if (context.wn("RelationType").Equals("conversions")) {
+            } else if (context.GetInput("RelationType").Equals("conversions")) {
                 SetJsonRoot("/json/values");
                 AddFieldName("/conversions");
                 AddNameMapping("/json/values/start_time", "start_time");
                 AddNameMapping("/json/values/end_time", "end_time");
-            } else if (context.wn("RelationType").Equals("leads")) {
+            } else if (context.GetInput("RelationType").Equals("leads")) {
                 SetJsonRoot("/json/data");
                 AddFieldName("/field_data");
             } else {
                 // ItemXPath is only used for relation types that have no fixed root. When it is
                 // empty, the root falls back to /json/data.
-                bool noItemXPath = Strings.IsNullOrEmpty(context.wn("ItemXPath"));
+                bool noItemXPath = Strings.IsNullOrEmpty(context.GetInput("ItemXPath"));
                 if (!noItemXPath) {
-                    SetJsonRoot(context.wn("ItemXPath"));
+                    SetJsonRoot(context.GetInput("ItemXPath"));
                 } else {
                     SetJsonRoot("/json/data");
                 }
@@ -52,7 +52,7 @@ namespace FacebookConnector
                 }
             }
             // For accounts, sub-repeat paths are ignored even when they are supplied.
-            bool hasSubRepeatPaths = context.iZ("SubRepeatPath") > 0 && !context.wn("RelationType").Equals("accounts");
+            bool hasSubRepeatPaths = context.iZ("SubRepeatPath") > 0 && !context.GetInput("RelationType").Equals("accounts");
             if (hasSubRepeatPaths) {
                 int count = context.iZ("SubRepeatPath");
                 int index = 0;
@@ -63,21 +63,21 @@ namespace FacebookConnector
                     }
                 }
             }
-            string url = context.wn("URL");
+            string url = context.GetInput("URL");
             bool hasUrl = !Strings.IsNullOrEmpty(url);
             // A caller-supplied URL, such as a next-page link, is used as it is. Target, Limit,
             // the dates and the other inputs are skipped for it.
             if (!hasUrl) {
-                bool noTarget = Strings.IsNullOrEmpty(context.wn("Target"));
+                bool noTarget = Strings.IsNullOrEmpty(context.GetInput("Target"));
                 if (!noTarget) {
-                    url = string.Format("https://graph.facebook.com/v{0}/", (object)context.wn("Version")) + context.wn("Target") + "/";
+                    url = string.Format("https://graph.facebook.com/v{0}/", (object)context.GetInput("Version")) + context.GetInput("Target") + "/";
                 } else {
-                    url = string.Format("https://graph.facebook.com/v{0}/me/", (object)context.wn("Version"));
+                    url = string.Format("https://graph.facebook.com/v{0}/me/", (object)context.GetInput("Version"));
                 }
                 url = this.BuildRelationUrl(context, url);
             }
-            string accessToken = context.wn("AccessToken");
-            string clientSecret = context.wn("client_secret");
+            string accessToken = context.GetInput("AccessToken");
+            string clientSecret = context.GetInput("client_secret");
             // The token is not appended when the URL already carries one, which happens with
             // paging URLs returned by the API. This keeps the parameter from appearing twice.
             bool skipToken = url.IndexOf("access_token=") >= 0 || Strings.IsNullOrEmpty(accessToken);
@@ -87,7 +87,7 @@ namespace FacebookConnector
             // The proof needs both the token and the client secret, and UseAppsecretProof must be
             // true. The second argument to Strings.xj looks like a default applied when the
             // setting is absent.
-            bool skipProof = Strings.IsNullOrEmpty(accessToken) || Strings.IsNullOrEmpty(clientSecret) || !Strings.xj(context.wn("UseAppsecretProof"), true);
+            bool skipProof = Strings.IsNullOrEmpty(accessToken) || Strings.IsNullOrEmpty(clientSecret) || !Strings.xj(context.GetInput("UseAppsecretProof"), true);
             if (!skipProof) {
                 {
                     try {
@@ -111,7 +111,7 @@ namespace FacebookConnector
         /// like ".../feed?&amp;limit=50&amp;since=...".
         /// </summary>
         public string BuildRelationUrl(IRequestContext context, string url) {
-            string relationType = context.wn("RelationType");
+            string relationType = context.GetInput("RelationType");
             bool isUploadedVideos = relationType.Equals("videosuploaded");
             // The RelationType input "videosuploaded" maps to the nested path videos/uploaded.
             if (isUploadedVideos) {
@@ -119,13 +119,13 @@ namespace FacebookConnector
             }
             url = url + relationType + "?";
             int limit = 50;
-            bool noLimit = Strings.IsNullOrEmpty(context.wn("Limit"));
+            bool noLimit = Strings.IsNullOrEmpty(context.GetInput("Limit"));
             if (!noLimit) {
                 {
                     try {
                         // A Limit that does not parse is ignored silently, and the default of 50
                         // stays.
-                        limit = int.Parse(context.wn("Limit"));
+                        limit = int.Parse(context.GetInput("Limit"));
                     } catch (Exception) {
                     }
                 }
@@ -138,48 +138,48 @@ namespace FacebookConnector
             } else {
                 url = url + "&limit=50";
             }
-            bool noFrom = Strings.IsNullOrEmpty(context.wn("Fromdatetime"));
+            bool noFrom = Strings.IsNullOrEmpty(context.GetInput("Fromdatetime"));
             if (!noFrom) {
-                url = url + "&since=" + NormalizeId(context.wn("Fromdatetime"));
+                url = url + "&since=" + NormalizeId(context.GetInput("Fromdatetime"));
             }
-            bool noTo = Strings.IsNullOrEmpty(context.wn("ToDateTime"));
+            bool noTo = Strings.IsNullOrEmpty(context.GetInput("ToDateTime"));
             if (!noTo) {
                 // On video_insights URLs the end date is sent as "from" rather than "until". Since
                 // this is a substring test, it also matches when video_insights appears anywhere
                 // in the target.
                 bool isVideoInsights = !(url.IndexOf("video_insights") == -1);
                 if (!isVideoInsights) {
-                    url = url + "&until=" + NormalizeId(context.wn("ToDateTime"));
+                    url = url + "&until=" + NormalizeId(context.GetInput("ToDateTime"));
                 } else {
-                    url = url + "&from=" + NormalizeId(context.wn("ToDateTime"));
+                    url = url + "&from=" + NormalizeId(context.GetInput("ToDateTime"));
                 }
             }
-            bool noUpdatedSince = Strings.IsNullOrEmpty(context.wn("UpdatedSince"));
+            bool noUpdatedSince = Strings.IsNullOrEmpty(context.GetInput("UpdatedSince"));
             if (!noUpdatedSince) {
-                url = url + "&updated_since=" + NormalizeId(context.wn("UpdatedSince"));
+                url = url + "&updated_since=" + NormalizeId(context.GetInput("UpdatedSince"));
             }
-            bool noOffset = Strings.IsNullOrEmpty(context.wn("Offset"));
+            bool noOffset = Strings.IsNullOrEmpty(context.GetInput("Offset"));
             if (!noOffset) {
-                url = url + "&offset=" + NormalizeId(context.wn("Offset"));
+                url = url + "&offset=" + NormalizeId(context.GetInput("Offset"));
             }
-            bool noFields = Strings.IsNullOrEmpty(context.wn("Fields"));
+            bool noFields = Strings.IsNullOrEmpty(context.GetInput("Fields"));
             if (!noFields) {
-                url = url + "&fields=" + Strings.vR(context.wn("Fields"));
+                url = url + "&fields=" + Strings.vR(context.GetInput("Fields"));
             }
-            bool noSummary = Strings.IsNullOrEmpty(context.wn("Summary"));
+            bool noSummary = Strings.IsNullOrEmpty(context.GetInput("Summary"));
             if (!noSummary) {
-                url = url + "&summary=" + Strings.vR(context.wn("Summary"));
+                url = url + "&summary=" + Strings.vR(context.GetInput("Summary"));
             }
-            bool noExtraParameters = Strings.IsNullOrEmpty(context.wn("ExtraUrlParameters"));
+            bool noExtraParameters = Strings.IsNullOrEmpty(context.GetInput("ExtraUrlParameters"));
             if (!noExtraParameters) {
                 // A leading "&" is added when it is missing. A value of "a=1" and a value of
                 // "&a=1" give the same URL.
-                bool startsWithAmpersand = context.wn("ExtraUrlParameters").StartsWith("&");
+                bool startsWithAmpersand = context.GetInput("ExtraUrlParameters").StartsWith("&");
                 if (!startsWithAmpersand) {
                     url = url + "&";
                 }
                 // ExtraUrlParameters is appended without encoding, so the caller must escape it.
-                url = url + context.wn("ExtraUrlParameters");
+                url = url + context.GetInput("ExtraUrlParameters");
             }
             string result = url;
             return result;

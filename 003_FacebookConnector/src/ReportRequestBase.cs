@@ -248,10 +248,10 @@ namespace FacebookConnector
 			uploadParams.Set("MediaType", mediaKind);
 			if (Strings.EqualsIgnoreCase(mediaKind, "videos"))
 			{
-				uploadParams.Set("Title", Context.wn("message"));
-				uploadParams.Set("Description", Context.wn("description"));
-				uploadParams.Set("Caption", Context.wn("caption"));
-				uploadParams.Set("Target", Context.wn("target"));
+				uploadParams.Set("Title", Context.GetInput("message"));
+				uploadParams.Set("Description", Context.GetInput("description"));
+				uploadParams.Set("Caption", Context.GetInput("caption"));
+				uploadParams.Set("Target", Context.GetInput("target"));
 				Context.eD(new FacebookMediaUploader(), uploadParams);
 				return "video";
 			}
@@ -275,14 +275,14 @@ namespace FacebookConnector
 		protected internal virtual void ProcessRows(CountingMap<string, string> filterOptions, FacebookFilterBuilder filterBuilder, bool reportAffectedRows)
 		{
 			int rowCount = 0;
-			if ((!Strings.IsNullOrEmpty(Context.wn("rows@next"))) && Context.wn("rows@next").IndexOf("|") > 0)
+			if ((!Strings.IsNullOrEmpty(Context.GetInput("rows@next"))) && Context.GetInput("rows@next").IndexOf("|") > 0)
 			{
-				rowCount = Int32.Parse(Strings.Lp(Context.wn("rows@next"), "|")[1]);
+				rowCount = Int32.Parse(Strings.Lp(Context.GetInput("rows@next"), "|")[1]);
 			}
 
 			ProviderDateTime dateParser = new ProviderDateTime();
-			String fromText = Context.wn("fromdatetime") == null ? RequestParams.GetValue("fromdatetime") : Context.wn("fromdatetime");
-			String toText = Context.wn("todatetime") == null ? RequestParams.GetValue("todatetime") : Context.wn("todatetime");
+			String fromText = Context.GetInput("fromdatetime") == null ? RequestParams.GetValue("fromdatetime") : Context.GetInput("fromdatetime");
+			String toText = Context.GetInput("todatetime") == null ? RequestParams.GetValue("todatetime") : Context.GetInput("todatetime");
 			ProviderDateTime fromDate = null, toDate = null;
 			if (!Strings.IsNullOrEmpty(Target))
 			{
@@ -435,10 +435,10 @@ namespace FacebookConnector
 			for (int index = 0; index < TargetParameterNames.Length; index++)
 			{
 				String name = TargetParameterNames[index];
-				if (!Strings.IsNullOrEmpty(context.wn(name)))
+				if (!Strings.IsNullOrEmpty(context.GetInput(name)))
 				{
-					requestParams.Set(name, context.wn(name));
-					resumeParams.Set(name, context.wn(name));
+					requestParams.Set(name, context.GetInput(name));
+					resumeParams.Set(name, context.GetInput(name));
 				}
 
 			}

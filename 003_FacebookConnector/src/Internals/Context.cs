@@ -243,13 +243,12 @@ namespace FacebookConnector
 	}
 
 	/// <summary>
-	/// What an operation runs in: its inputs (wn, iZ, ew, iK), the item it fills (iX, eB, iL), the
+	/// What an operation runs in: its inputs (GetInput, iZ, ew, iK), the item it fills (iX, eB, iL), the
 	/// rows it pushes (iU), the objects the caller shares by name (wh, we), and the runner of other
 	/// operations (eD pushes their rows here, eK returns them, wo runs one on this context).
 	/// </summary>
 	internal interface IRequestContext
 	{
-		string wn(string name);
 		int iZ(string name);
 		string ew(string name, int index);
 		IParameterBag iK();
@@ -332,7 +331,7 @@ namespace FacebookConnector
 			objects[name] = value;
 		}
 
-		public string wn(string name) { return inputs.GetValue(name); }
+		public string GetInput(string name) { return inputs.GetValue(name); }
 		public int iZ(string name) { return inputs.GetValueCount(name); }
 		public string ew(string name, int index) { return inputs.hJ(name, index); }
 		public IParameterBag iK() { return inputs; }
@@ -370,8 +369,7 @@ namespace FacebookConnector
 			}
 		}
 
-		public string GetInput(string name) { return wn(name); }
-		public string GetString(string name) { return wn(name); }
+		public string GetString(string name) { return GetInput(name); }
 		public object GetItem(string name) { return wh(name); }
 		public void SetOutput(string name, string value) { eB(name, value); }
 		public IParameterBag[] RunOperation(IRequestHandler handler, IParameterBag inputs) { return eK(handler, inputs); }

@@ -18,9 +18,9 @@ namespace FacebookConnector
 		public static OAuthRequest yx(IRequestContext context)
 		{
 			OAuthRequest request = new OAuthRequest();
-			request.ClientId = context.wn("client_id");
-			request.ClientSecret = context.wn("client_secret");
-			request.Callback = context.wn("callback_url");
+			request.ClientId = context.GetInput("client_id");
+			request.ClientSecret = context.GetInput("client_secret");
+			request.Callback = context.GetInput("callback_url");
 			return request;
 		}
 
@@ -61,7 +61,7 @@ namespace FacebookConnector
 		/// <summary>mode 0 exchanges the verifier given; mode 1 would wait for the browser's callback, which needs a browser on this machine.</summary>
 		public static void u(OAuthRequest request, IRequestContext context, bool output, int mode)
 		{
-			string code = context.wn("verifier") ?? context.wn("code");
+			string code = context.GetInput("verifier") ?? context.GetInput("code");
 			if (Strings.IsNullOrEmpty(code))
 			{
 				throw new ConnectorException("OAuthException", mode == 1

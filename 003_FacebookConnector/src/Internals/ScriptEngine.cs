@@ -317,7 +317,7 @@ namespace FacebookConnector
 			int commandType = context.Request == null ? 0 : context.Request.G();
 			if (Text != null)
 			{
-				if (context.wn("@info") != null)
+				if (context.GetInput("@info") != null)
 				{
 					foreach (IParameterBag row in Columns(Text, System.IO.Path.GetFileNameWithoutExtension(Name)))
 					{
@@ -335,7 +335,7 @@ namespace FacebookConnector
 					{
 						IParameterBag row = RowFactory.CreateRow();
 						string name = System.IO.Path.GetFileNameWithoutExtension(file);
-						if (Matches(context.wn("TableName"), name))
+						if (Matches(context.GetInput("TableName"), name))
 						{
 							row.Set("TableName", name);
 							row.Set("TableType", "TABLE");
@@ -348,7 +348,7 @@ namespace FacebookConnector
 					foreach (string file in TableFiles(session))
 					{
 						string name = System.IO.Path.GetFileNameWithoutExtension(file);
-						if (Matches(context.wn("TableName"), name))
+						if (Matches(context.GetInput("TableName"), name))
 						{
 							foreach (IParameterBag row in Columns(File.ReadAllText(file), name))
 							{
@@ -359,7 +359,7 @@ namespace FacebookConnector
 					break;
 				case "sys_data.rsd":
 					{
-						string table = context.wn("Table");
+						string table = context.GetInput("Table");
 						string file = TableFile(session, table);
 						if (file == null)
 						{
@@ -370,7 +370,7 @@ namespace FacebookConnector
 					}
 				case "sys_call.rsd":
 					{
-						string procedure = context.wn("Table");
+						string procedure = context.GetInput("Table");
 						IRequestHandler handler = Operation(procedure);
 						if (handler == null)
 						{
