@@ -37,7 +37,7 @@ namespace FacebookConnector
 				String url;
 				url = StringHelper.V(body, body.IndexOf("<iframe src=\"") + 13);
 				url = StringHelper.u(url, 0, url.IndexOf('"'));
-				Context.eB("url", Strings.wD(url));
+				Context.SetOutput("url", Strings.wD(url));
 				Context.iU();
 			}
 

@@ -27,7 +27,7 @@ namespace FacebookConnector
         /// </summary>
         public void Execute(IRequestContext context) {
             OAuthRequest request = OAuthRequest.yx(context);
-            context.eB("url", BuildAuthorizationUrl(request, context));
+            context.SetOutput("url", BuildAuthorizationUrl(request, context));
             context.iU();
         }
 

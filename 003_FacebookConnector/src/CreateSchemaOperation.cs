@@ -34,7 +34,7 @@ info     += "\r\n</mirorel:info>";
             Strings.p(context, schema, context.GetInput("FileName"), false);
             // The result is set only after the write call returns, so a failing write never
             // reports success.
-            context.eB("result", "success");
+            context.SetOutput("result", "success");
             context.iU();
         }
         private string BuildSchema(IRequestContext context) {

@@ -200,15 +200,15 @@ namespace FacebookConnector
                 string[] resumeKeys = ResumeParams.iZ();
                 for (int j = 0; j < resumeKeys.Length; j++)
                 {
-                    Context.eB(resumeKeys[j], ResumeParams.GetValue(resumeKeys[j]));
+                    Context.SetOutput(resumeKeys[j], ResumeParams.GetValue(resumeKeys[j]));
                 }
                 if (!Strings.IsNullOrEmpty(Target))
                 {
-                    Context.eB("Target", Target);
+                    Context.SetOutput("Target", Target);
                 }
                 if (!Strings.IsNullOrEmpty(row.k("description")))
                 {
-                    Context.eB("Description", row.k("description"));
+                    Context.SetOutput("Description", row.k("description"));
                 }
                 ObjectList valueKeys = row.r("values_value_*");
                 if (valueKeys.d() > 0)
@@ -218,7 +218,7 @@ namespace FacebookConnector
                         string key = (string)valueKeys.V(k);
                         if (internalNames.ContainsKey(key))
                         {
-                            Context.eB(internalNames.H(key), row.k(key));
+                            Context.SetOutput(internalNames.H(key), row.k(key));
                             continue;
                         }
                         string name = key.Substring(13);
@@ -228,7 +228,7 @@ namespace FacebookConnector
                             {
                                 name = Strings.Dg(name, "_", "");
                             }
-                            Context.eB(name, row.k(key));
+                            Context.SetOutput(name, row.k(key));
                         }
                     }
                 }
@@ -237,32 +237,32 @@ namespace FacebookConnector
                     string endDate = row.k("values_end_time").Substring(0, 10);
                     ProviderDateTime endTime = ProviderDateTime.q(endDate, "yyyy-MM-dd");
                     endTime.j(-1);
-                    Context.eB("EndTime", endTime.id(""));
+                    Context.SetOutput("EndTime", endTime.id(""));
                 }
                 if (row.b("time") == 1)
                 {
-                    Context.eB("Time", row.k("time"));
+                    Context.SetOutput("Time", row.k("time"));
                 }
                 if (row.b("values_value") == 1)
                 {
-                    Context.eB("Value", row.k("values_value"));
+                    Context.SetOutput("Value", row.k("values_value"));
                 }
                 if (row.b("name") == 1)
                 {
-                    Context.eB("insightname", row.k("name").ToUpper());
+                    Context.SetOutput("insightname", row.k("name").ToUpper());
                 }
                 KeyCursor cursor = base.Options.M();
                 while (cursor.wD())
                 {
                     string key = (string)cursor.wf();
-                    Context.eB(key, base.Options.H(key));
+                    Context.SetOutput(key, base.Options.H(key));
                 }
                 rowNumber++;
-                Context.eB("RowNumber", "" + rowNumber);
+                Context.SetOutput("RowNumber", "" + rowNumber);
                 string nextPage = row.k("Nextpage");
                 if (!Strings.IsNullOrEmpty(nextPage) && nextPage.StartsWith("TargetList="))
                 {
-                    Context.eB("rows@next", nextPage);
+                    Context.SetOutput("rows@next", nextPage);
                 }
                 Context.iU();
                 if (rowNumber >= RowLimit && RowLimit > 0)

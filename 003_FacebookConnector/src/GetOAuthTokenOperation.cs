@@ -68,8 +68,8 @@ namespace FacebookConnector
         // exchange is skipped.
         flag = Strings.IsNullOrEmpty(this.RequestParams.GetValue("AccessToken"));
         if (!flag) {
-            context.eB("ExpiresIn", Connection.GetConnectionProperty("_persist_oauthexpiresin"));
-            context.eB("oauthaccesstoken", this.RequestParams.GetValue("AccessToken"));
+            context.SetOutput("ExpiresIn", Connection.GetConnectionProperty("_persist_oauthexpiresin"));
+            context.SetOutput("oauthaccesstoken", this.RequestParams.GetValue("AccessToken"));
             context.iU();
         } else {
             try {

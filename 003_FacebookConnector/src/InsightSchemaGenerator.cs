@@ -218,8 +218,8 @@ namespace FacebookConnector
       Strings.p(context, source, fileName, false);
       // Success is reported only after the write call has returned; an exception from that call
       // skips these outputs.
-      context.eB("result", "success");
-      context.eB("schemafile", fileName);
+      context.SetOutput("result", "success");
+      context.SetOutput("schemafile", fileName);
       context.ef("Schema: " + insightName + ".rsd", "The schema " + fileName + " was created.");
     }
 

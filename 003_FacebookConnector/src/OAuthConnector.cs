@@ -106,7 +106,7 @@ namespace FacebookConnector {
                 client.F(oauthtokenstring, new NameValueTable(), "/json", true);
                 // Reports a fixed 30-day lifetime (3600 * 24 * 30 = 2592000 seconds) rather than a
                 // value read from the exchange response.
-                requestContext.eB("ExpiresIn", "" + 3600 *24 * 30); // 30 days
+                requestContext.SetOutput("ExpiresIn", "" + 3600 *24 * 30); // 30 days
               }
             }
             // Runs after any extension, so if the original response has an expires key, that value
@@ -117,7 +117,7 @@ namespace FacebookConnector {
               while(cursor.wD()) {
                 string key = (string)cursor.wf();
                 if(key.Equals("expires")){
-                  pLstInputs.eB("ExpiresIn", ((string)response.M(key)));
+                  pLstInputs.SetOutput("ExpiresIn", ((string)response.M(key)));
                 }
               }
             }  
@@ -128,8 +128,8 @@ namespace FacebookConnector {
       /// value.
       /// </summary>
       public void CollectOutput(IRequestContext pLstInputs) {
-            requestContext.eB("OAuthAccessToken", pLstInputs.iL().GetValue("access_token"));
-            requestContext.eB("oauthrefreshtoken", pLstInputs.iL().GetValue("access_token"));
+            requestContext.SetOutput("OAuthAccessToken", pLstInputs.iL().GetValue("access_token"));
+            requestContext.SetOutput("oauthrefreshtoken", pLstInputs.iL().GetValue("access_token"));
       }
     }
 }

@@ -13,9 +13,9 @@ namespace FacebookConnector
             Begin(mirorelModel);
             RequestParams.Set("AccessToken", mirorelModel.GetInput("oauthrefreshtoken"));
             new TestConnectionOperation().TestConnection(mirorelModel, RequestParams);
-            mirorelModel.eB("oauthrefreshtoken", mirorelModel.GetInput("oauthrefreshtoken"));
-            mirorelModel.eB("oauthaccesstoken", mirorelModel.GetInput("oauthrefreshtoken"));
-            mirorelModel.eB("expiresin", "" + 2592000);
+            mirorelModel.SetOutput("oauthrefreshtoken", mirorelModel.GetInput("oauthrefreshtoken"));
+            mirorelModel.SetOutput("oauthaccesstoken", mirorelModel.GetInput("oauthrefreshtoken"));
+            mirorelModel.SetOutput("expiresin", "" + 2592000);
             mirorelModel.iU();
         }
     }

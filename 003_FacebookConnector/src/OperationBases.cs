@@ -222,7 +222,7 @@ namespace FacebookConnector {
     
     public void CollectOutput(IRequestContext b){
     	if ( !Strings.IsNullOrEmpty(throttleHeader) ){
-			b.eB(throttleHeader,throttleValue);
+			b.SetOutput(throttleHeader,throttleValue);
 		}
 		b.iU();
     }

@@ -312,7 +312,7 @@ namespace FacebookConnector
 
 			if (reportAffectedRows)
 			{
-				Context.eB("@affectedrows", "" + Rows.d());
+				Context.SetOutput("@affectedrows", "" + Rows.d());
 				Context.iU();
 			}
 
@@ -391,7 +391,7 @@ namespace FacebookConnector
 				{
 					for (int keyIndex = 0; keyIndex < resumeKeys.Length; keyIndex++)
 					{
-						Context.eB(resumeKeys[keyIndex], ResumeParams.GetValue(resumeKeys[keyIndex]));
+						Context.SetOutput(resumeKeys[keyIndex], ResumeParams.GetValue(resumeKeys[keyIndex]));
 					}
 
 				}
@@ -409,7 +409,7 @@ namespace FacebookConnector
 
 					if (hasMore)
 					{
-						Context.eB("rows@next", "" + outputRow.P("Nextpage", 1) + "|" + rowCount);
+						Context.SetOutput("rows@next", "" + outputRow.P("Nextpage", 1) + "|" + rowCount);
 					}
 
 				}
@@ -418,7 +418,7 @@ namespace FacebookConnector
 				while (keys.wD())
 				{
 					string key = (string)keys.wf();
-					Context.eB(key, Options.H(key));
+					Context.SetOutput(key, Options.H(key));
 				}
 
 				Context.iU();

@@ -243,7 +243,7 @@ namespace FacebookConnector
 	}
 
 	/// <summary>
-	/// What an operation runs in: its inputs (GetInput, iZ, ew, iK), the item it fills (iX, eB, iL), the
+	/// What an operation runs in: its inputs (GetInput, iZ, ew, iK), the item it fills (iX, SetOutput, iL), the
 	/// rows it pushes (iU), the objects the caller shares by name (wh, we), and the runner of other
 	/// operations (eD pushes their rows here, eK returns them, wo runs one on this context).
 	/// </summary>
@@ -253,7 +253,6 @@ namespace FacebookConnector
 		string ew(string name, int index);
 		IParameterBag iK();
 		IParameterBag iX();
-		void eB(string name, string value);
 		IParameterBag iL();
 		void iU();
 		object wh(string name);
@@ -336,7 +335,7 @@ namespace FacebookConnector
 		public string ew(string name, int index) { return inputs.hJ(name, index); }
 		public IParameterBag iK() { return inputs; }
 		public IParameterBag iX() { return item; }
-		public void eB(string name, string value) { item.Set(name, value); }
+		public void SetOutput(string name, string value) { item.Set(name, value); }
 		public IParameterBag iL() { return item; }
 
 		/// <summary>Pushes the item as a row and starts a new one.</summary>
@@ -371,7 +370,6 @@ namespace FacebookConnector
 
 		public string GetString(string name) { return GetInput(name); }
 		public object GetItem(string name) { return wh(name); }
-		public void SetOutput(string name, string value) { eB(name, value); }
 		public IParameterBag[] RunOperation(IRequestHandler handler, IParameterBag inputs) { return eK(handler, inputs); }
 		public void AddMessage(string title, string message) { ef(title, message); }
 

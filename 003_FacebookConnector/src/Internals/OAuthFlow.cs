@@ -87,7 +87,7 @@ namespace FacebookConnector
 			}
 			if (output)
 			{
-				context.eB("OAuthAccessToken", request.AccessToken);
+				context.SetOutput("OAuthAccessToken", request.AccessToken);
 			}
 		}
 	}
