@@ -38,7 +38,7 @@ info     += "\r\n</mirorel:info>";
             context.iU();
         }
         private string BuildSchema(IRequestContext context) {
-            IDataConnection connection = (IDataConnection) context.wh("connection");
+            IDataConnection connection = (IDataConnection) context.GetItem("connection");
             string tableName = context.GetInput("TableName");
             try {
                 // Schema-file generation is switched off while the table and column metadata are

@@ -10,8 +10,8 @@ namespace FacebookConnector
     /// the name.
     /// </summary>
     public string ResolvePageAccessToken(IRequestContext context, IParameterBag parameters, string str) {
-        ConnectionSession fvVar = (ConnectionSession)context.wh("connection");
-        ServiceProvider hcb = (ServiceProvider)context.we("language.service");
+        ConnectionSession fvVar = (ConnectionSession)context.GetItem("connection");
+        ServiceProvider hcb = (ServiceProvider)context.GetItem("language.service");
         IParameterBag hqR = hcb.iR("_connection");
         // A token that is already persisted is reused only while AccessTokenHelper.P returns "new"
         // for the connection; in every other case the pages are fetched again.

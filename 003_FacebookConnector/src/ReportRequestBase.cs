@@ -44,9 +44,9 @@ namespace FacebookConnector
 			Context = context;
 			Batch = new FacebookFilterBuilder();
 
-			Connection = (ConnectionSession)context.wh("connection");
-			Query = (SqlParser)context.wh("query");
-			Parameters = (QueryParameterCollection)context.wh("parameters");
+			Connection = (ConnectionSession)context.GetItem("connection");
+			Query = (SqlParser)context.GetItem("query");
+			Parameters = (QueryParameterCollection)context.GetItem("parameters");
 			RequestParams = context.iX();
 
 			throttleSeconds = Connection.S("ThrottleSeconds", throttleSeconds);

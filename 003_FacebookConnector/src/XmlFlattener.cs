@@ -607,7 +607,7 @@ namespace FacebookConnector
 		{
 			if (!PageProviderReady && !Strings.IsNullOrEmpty(CachedText))
 			{
-				PageLoader loader = (PageLoader) Context.wh("PAGEPROVIDER");
+				PageLoader loader = (PageLoader) Context.GetItem("PAGEPROVIDER");
 				loader.ei(Strings.LB(this.RootName, CachedText));
 				PageProviderReady = true;
 			}

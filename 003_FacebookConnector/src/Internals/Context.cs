@@ -244,7 +244,7 @@ namespace FacebookConnector
 
 	/// <summary>
 	/// What an operation runs in: its inputs (GetInput, iZ, ew, iK), the item it fills (iX, SetOutput, iL), the
-	/// rows it pushes (iU), the objects the caller shares by name (wh, we), and the runner of other
+	/// rows it pushes (iU), the objects the caller shares by name (GetItem), and the runner of other
 	/// operations (eD pushes their rows here, eK returns them, wo runs one on this context).
 	/// </summary>
 	internal interface IRequestContext
@@ -255,8 +255,6 @@ namespace FacebookConnector
 		IParameterBag iX();
 		IParameterBag iL();
 		void iU();
-		object wh(string name);
-		object we(string name);
 		void wo(IRequestHandler handler);
 		string GetInput(string name);
 		string GetString(string name);
@@ -369,29 +367,23 @@ namespace FacebookConnector
 		}
 
 		public string GetString(string name) { return GetInput(name); }
-		public object GetItem(string name) { return wh(name); }
 		public IParameterBag[] RunOperation(IRequestHandler handler, IParameterBag inputs) { return eK(handler, inputs); }
 		public void AddMessage(string title, string message) { ef(title, message); }
 
 		/// <summary>The messages of the run (ef), as title and text: written to the log.</summary>
 		public void ef(string title, string message)
 		{
-			ConnectionSession connection = wh("connection") as ConnectionSession;
+			ConnectionSession connection = GetItem("connection") as ConnectionSession;
 			if (connection != null)
 			{
 				connection.LogMessage(title + ": " + message, 1);
 			}
 		}
 
-		public object wh(string name)
+		public object GetItem(string name)
 		{
 			object value;
 			return name != null && objects.TryGetValue(name, out value) ? value : null;
-		}
-
-		public object we(string name)
-		{
-			return wh(name);
 		}
 
 		public void wo(IRequestHandler handler)

@@ -16,7 +16,7 @@ namespace FacebookConnector
 		/// <summary>The table or view of a name on the context's connection; with required, an unknown name is an error.</summary>
 		public static TableInfo F(IRequestContext context, string tableName, bool required)
 		{
-			IDataConnection connection = (IDataConnection)context.wh("connection");
+			IDataConnection connection = (IDataConnection)context.GetItem("connection");
 			foreach (TableInfo[] list in new TableInfo[][] { connection.GetTables(null, null, tableName), connection.GetViews(null, null, tableName) })
 			{
 				foreach (TableInfo table in list ?? new TableInfo[0])
