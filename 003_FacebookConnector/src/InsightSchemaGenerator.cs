@@ -220,7 +220,7 @@ namespace FacebookConnector
       // skips these outputs.
       context.SetOutput("result", "success");
       context.SetOutput("schemafile", fileName);
-      context.ef("Schema: " + insightName + ".rsd", "The schema " + fileName + " was created.");
+      context.AddMessage("Schema: " + insightName + ".rsd", "The schema " + fileName + " was created.");
     }
 
     /// <summary>

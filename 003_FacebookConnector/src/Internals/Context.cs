@@ -260,7 +260,6 @@ namespace FacebookConnector
 		string GetString(string name);
 		object GetItem(string name);
 		void SetOutput(string name, string value);
-		void ef(string title, string message);
 		void AddMessage(string title, string message);
 		void eD(IRequestHandler handler, IParameterBag inputs);
 		IParameterBag[] eK(IRequestHandler handler, IParameterBag inputs);
@@ -368,10 +367,9 @@ namespace FacebookConnector
 
 		public string GetString(string name) { return GetInput(name); }
 		public IParameterBag[] RunOperation(IRequestHandler handler, IParameterBag inputs) { return eK(handler, inputs); }
-		public void AddMessage(string title, string message) { ef(title, message); }
 
-		/// <summary>The messages of the run (ef), as title and text: written to the log.</summary>
-		public void ef(string title, string message)
+		/// <summary>The messages of the run, as title and text: written to the log.</summary>
+		public void AddMessage(string title, string message)
 		{
 			ConnectionSession connection = GetItem("connection") as ConnectionSession;
 			if (connection != null)
