@@ -136,7 +136,7 @@ namespace FacebookConnector
       // later retrievals send the same flag.
       RequestParams.Set("IsApp", "true");
 
-      ((CommandRunner)context).eK(new InsightsConnector(), RequestParams);
+      ((CommandRunner)context).RunOperation(new InsightsConnector(), RequestParams);
 
       // The request parameters are sent before the script text is assembled, so any failure there
       // stops generation before a file is written.

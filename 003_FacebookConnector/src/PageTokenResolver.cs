@@ -28,7 +28,7 @@ namespace FacebookConnector
             // before returning, so the caller's parameters come out unchanged on success.
             parameters.Set("RelationType", "accounts");
             parameters.Set("Target", "me");
-            IParameterBag[] apiHfRList = ((CommandRunner)context).eK(new RelationSearch(), parameters);
+            IParameterBag[] apiHfRList = ((CommandRunner)context).RunOperation(new RelationSearch(), parameters);
             string toLower = str.ToLower();
             bool flag2 = true;
             while (flag2) {
@@ -73,7 +73,7 @@ namespace FacebookConnector
                 }
                 else {
                     parameters.Set("URL", str6);
-                    apiHfRList = ((CommandRunner)context).eK(new RelationSearch(), parameters);
+                    apiHfRList = ((CommandRunner)context).RunOperation(new RelationSearch(), parameters);
                 }
             }
             flag = !Strings.IsNullOrEmpty(str2);

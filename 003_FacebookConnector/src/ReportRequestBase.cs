@@ -257,7 +257,7 @@ namespace FacebookConnector
 			}
 
 			uploadParams.Set("published", "False");
-			IParameterBag[] results = Context.eK(new FacebookMediaUploader(), uploadParams);
+			IParameterBag[] results = Context.RunOperation(new FacebookMediaUploader(), uploadParams);
 			String id = "";
 			if (results.Length > 0)
 			{

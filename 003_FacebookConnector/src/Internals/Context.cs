@@ -245,7 +245,7 @@ namespace FacebookConnector
 	/// <summary>
 	/// What an operation runs in: its inputs (GetInput, iZ, ew, iK), the item it fills (iX, SetOutput, iL), the
 	/// rows it pushes (iU), the objects the caller shares by name (GetItem), and the runner of other
-	/// operations (eD pushes their rows here, eK returns them, wo runs one on this context).
+	/// operations (eD pushes their rows here, RunOperation returns them, wo runs one on this context).
 	/// </summary>
 	internal interface IRequestContext
 	{
@@ -262,16 +262,15 @@ namespace FacebookConnector
 		void SetOutput(string name, string value);
 		void AddMessage(string title, string message);
 		void eD(IRequestHandler handler, IParameterBag inputs);
-		IParameterBag[] eK(IRequestHandler handler, IParameterBag inputs);
+		IParameterBag[] RunOperation(IRequestHandler handler, IParameterBag inputs);
 	}
 
-	/// <summary>Runs operations with inputs: eD pushes their rows to the caller, eK returns them.</summary>
+	/// <summary>Runs operations with inputs: eD pushes their rows to the caller, RunOperation returns them.</summary>
 	internal interface CommandRunner
 	{
 		void eD(IRequestHandler handler, IParameterBag inputs);
 		void Z(IRequestHandler handler, IParameterBag inputs, IResponseSink sink, IParameterBag item);
 		IParameterBag[] RunOperation(IRequestHandler handler, IParameterBag inputs);
-		IParameterBag[] eK(IRequestHandler handler, IParameterBag inputs);
 	}
 
 	/// <summary>An operation: Execute runs it on a context, GetDescription tells its inputs and outputs.</summary>
@@ -366,7 +365,6 @@ namespace FacebookConnector
 		}
 
 		public string GetString(string name) { return GetInput(name); }
-		public IParameterBag[] RunOperation(IRequestHandler handler, IParameterBag inputs) { return eK(handler, inputs); }
 
 		/// <summary>The messages of the run, as title and text: written to the log.</summary>
 		public void AddMessage(string title, string message)
@@ -400,7 +398,7 @@ namespace FacebookConnector
 			handler.Execute(new RequestContext(inputs, objects, null, sink));
 		}
 
-		public IParameterBag[] eK(IRequestHandler handler, IParameterBag inputs)
+		public IParameterBag[] RunOperation(IRequestHandler handler, IParameterBag inputs)
 		{
 			RequestContext child = new RequestContext(inputs, objects, null);
 			handler.Execute(child);
