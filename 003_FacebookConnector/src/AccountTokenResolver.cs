@@ -69,7 +69,7 @@ namespace FacebookConnector
             bool hasMore = true;
             while (hasMore)
             {
-                IParameterBag[] accounts = ((CommandRunner)(object)model).RunOperation(new RelationSearch(), metadataFolderInfo);
+                IParameterBag[] accounts = ((CommandRunner)model).RunOperation(new RelationSearch(), metadataFolderInfo);
                 string nextPage = "";
                 for (int i = 0; i < accounts.Length; i++)
                 {

@@ -45,7 +45,7 @@ namespace FacebookConnector
             RequestParams.Set("state", mirorelModel.GetInput("State"));
             try
             {
-                ((CommandRunner)(object)mirorelModel).eD(new AuthorizationUrl(), RequestParams);
+                ((CommandRunner)mirorelModel).eD(new AuthorizationUrl(), RequestParams);
             }
             catch (Exception ex)
             {

@@ -27,7 +27,7 @@ namespace FacebookConnector {
 					c.Set("Target", "me");
 					c.Set("RelationType", "");
 					c.Set("Limit", "1");
-					((CommandRunner)(object)b).eD(new RelationSearch(),c);
+					((CommandRunner)b).eD(new RelationSearch(),c);
 				} catch (Exception h) {
 					throw MessageLocalizer.CreateException("TestConnectionException", "Could not authenticate to Facebook: {0}.", Strings.LT(h));
 				}
