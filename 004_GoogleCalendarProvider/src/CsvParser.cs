@@ -285,7 +285,7 @@ namespace GoogleCalendarProvider
                         }
                         else
                         {
-                            this.buffer.Eh(c);
+                            this.buffer.Append(c);
                             flag = this.IsWhitespace(c);
                             if (!flag)
                             {
@@ -309,7 +309,7 @@ namespace GoogleCalendarProvider
                         }
                         else
                         {
-                            this.buffer.Eh(c);
+                            this.buffer.Append(c);
                         }
                     }
                     else
@@ -329,7 +329,7 @@ namespace GoogleCalendarProvider
                             }
                             else
                             {
-                                this.buffer.Eh(c);
+                                this.buffer.Append(c);
                             }
                         }
                     }
@@ -338,7 +338,7 @@ namespace GoogleCalendarProvider
                     flag = (c != this.quoteChar);
                     if (!flag)
                     {
-                        this.buffer.Eh(c);
+                        this.buffer.Append(c);
                         this.state = 5;
                     }
                     else
@@ -356,9 +356,9 @@ namespace GoogleCalendarProvider
                     flag = (c == this.quoteChar);
                     if (!flag)
                     {
-                        this.buffer.Eh(this.escapeChar);
+                        this.buffer.Append(this.escapeChar);
                     }
-                    this.buffer.Eh(c);
+                    this.buffer.Append(c);
                     this.state = 5;
                     break;
                 case 3:
@@ -402,7 +402,7 @@ namespace GoogleCalendarProvider
                         {
                             // On a partial match the matched prefix becomes field text: with "||",
                             // a|b stays one field.
-                            this.buffer.Eh(this.Delimiter.Substring(0, this.delimiterPos));
+                            this.buffer.Append(this.Delimiter.Substring(0, this.delimiterPos));
                             this.state = 2;
                             this.Process(c);
                         }

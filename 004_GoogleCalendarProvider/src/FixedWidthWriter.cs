@@ -103,7 +103,7 @@ namespace GoogleCalendarProvider
                         flag = (this.column >= this.widths.Length);
                         if (!flag)
                         {
-                            this.buffer.Eh(c);
+                            this.buffer.Append(c);
                         }
                     }
                     else
@@ -113,7 +113,7 @@ namespace GoogleCalendarProvider
                         flag = (this.buffer.J() >= this.widths[this.column]);
                         if (!flag)
                         {
-                            this.buffer.Eh(c);
+                            this.buffer.Append(c);
                         }
                         else
                         {
@@ -121,7 +121,7 @@ namespace GoogleCalendarProvider
                             flag = (this.column >= this.widths.Length);
                             if (!flag)
                             {
-                                this.buffer.Eh(c);
+                                this.buffer.Append(c);
                             }
                         }
                     }

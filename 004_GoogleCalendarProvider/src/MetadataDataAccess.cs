@@ -2193,10 +2193,10 @@ namespace GoogleCalendarProvider
                 {
                     if (operators.J() > 0)
                     {
-                        operators.Eh(", ");
+                        operators.Append(", ");
                     }
 
-                    operators.Eh(op);
+                    operators.Append(op);
                 }
             }
 
@@ -2305,10 +2305,10 @@ namespace GoogleCalendarProvider
                         {
                             if (j != 0)
                             {
-                                buffer.Eh(",");
+                                buffer.Append(",");
                             }
 
-                            buffer.Eh(values[j]);
+                            buffer.Append(values[j]);
                         }
 
                         rows.Add(CreateOptionRow(Enum.GetName(typeof(EvdeFen.Sql.DbOptions), option), buffer.ToString()));
@@ -2361,10 +2361,10 @@ namespace GoogleCalendarProvider
                 string name = function.Trim();
                 if (buffer.J() > 0)
                 {
-                    buffer.Eh(",");
+                    buffer.Append(",");
                 }
 
-                buffer.Eh(name.ToUpper());
+                buffer.Append(name.ToUpper());
             }
 
             return buffer.ToString();
@@ -2383,10 +2383,10 @@ namespace GoogleCalendarProvider
                 string name = function.Trim();
                 if (buffer.J() > 0)
                 {
-                    buffer.Eh(",");
+                    buffer.Append(",");
                 }
 
-                buffer.Eh(name.ToUpper());
+                buffer.Append(name.ToUpper());
             }
 
             return buffer.ToString();
@@ -2405,10 +2405,10 @@ namespace GoogleCalendarProvider
                 string name = function.Trim();
                 if (buffer.J() > 0)
                 {
-                    buffer.Eh(",");
+                    buffer.Append(",");
                 }
 
-                buffer.Eh(name.ToUpper());
+                buffer.Append(name.ToUpper());
             }
 
             return buffer.ToString();

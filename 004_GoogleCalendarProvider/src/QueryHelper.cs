@@ -579,10 +579,10 @@ namespace GoogleCalendarProvider {
       foreach (string af in ProviderSettings.GetPasswordProperties()) {
         ag = ak.J() <= 0;
         if (!ag) {
-          ak.Eh(",");
+          ak.Append(",");
         }
 
-        ak.Eh(af);
+        ak.Append(af);
       }
 
       b.setValue("sensitiveurlparams", ak.ToString());
@@ -818,14 +818,14 @@ namespace GoogleCalendarProvider {
       q[0] = k;
       // The elapsed time is the current StopwatchClock reading minus the start value l, in ms.
       q[1] = StopwatchClock.ElapsedMilliseconds() - l;
-      y.Eh(MessageFormatter.Format(z, q));
+      y.Append(MessageFormatter.Format(z, q));
       bool s = h == null;
       if (!s) {
-        TextBuffer aa = m.Eh(" ");
+        TextBuffer aa = m.Append(" ");
         string ac = "NextPage: [{0}].";
         q = new object[1];
         q[0] = h;
-        aa.Eh(MessageFormatter.Format(ac, q));
+        aa.Append(MessageFormatter.Format(ac, q));
       }
 
       b.RC(m.ToString(), 2);
@@ -838,10 +838,10 @@ namespace GoogleCalendarProvider {
       bool s;
       object[] y = new object[1];
       y[0] = h.GetOriginal();
-      aa.Eh(MessageFormatter.Format(ac, y));
+      aa.Append(MessageFormatter.Format(ac, y));
       bool z = !ExecutionModes.IsSchemaOnly(k);
       if (!z) {
-        q.Eh(" ").Eh(MessageFormatter.Format("Mode: [Schema Only]."));
+        q.Append(" ").Append(MessageFormatter.Format("Mode: [Schema Only]."));
       }
 
       s = !(h.GetSelect() == null);
@@ -849,18 +849,18 @@ namespace GoogleCalendarProvider {
       // Otherwise only the elapsed time is logged.
       z = !s || l < 0;
       if (!z) {
-        TextBuffer ag = q.Eh(" ");
+        TextBuffer ag = q.Append(" ");
         string ak = "Success: {0} results ({1} ms).";
         y = new object[2];
         y[0] = l;
         y[1] = StopwatchClock.ElapsedMilliseconds() - m;
-        ag.Eh(MessageFormatter.Format(ak, y));
+        ag.Append(MessageFormatter.Format(ak, y));
       } else {
-        TextBuffer am = q.Eh(" ");
+        TextBuffer am = q.Append(" ");
         string an = "Success: ({0} ms).";
         y = new object[1];
         y[0] = StopwatchClock.ElapsedMilliseconds() - m;
-        am.Eh(MessageFormatter.Format(an, y));
+        am.Append(MessageFormatter.Format(an, y));
       }
 
       b.RC(q.ToString(), 1);
@@ -927,10 +927,10 @@ namespace GoogleCalendarProvider {
     private static void AppendFormulaParts(SqlFormulaColumn b, TextBuffer h) {
       bool s = h.J() <= 0;
       if (!s) {
-        h.Eh("_");
+        h.Append("_");
       }
 
-      h.Eh(b.GetColumnName());
+      h.Append(b.GetColumnName());
       using (SqlCollectionEnum<SqlExpression> k = b.GetParameters().GetEnumerator()) {
         for (; k.MoveNext();) {
           SqlExpression l = k.Current;
@@ -954,7 +954,7 @@ namespace GoogleCalendarProvider {
                 }
               }
 
-              h.Eh("_" + EscapeName(q));
+              h.Append("_" + EscapeName(q));
             }
           }
         }
@@ -1410,7 +1410,7 @@ namespace GoogleCalendarProvider {
     public static string BuildRequiredMessage(string[] b) {
       bool h = false;
       TextBuffer k = new TextBuffer();
-      k.Eh("At least ");
+      k.Append("At least ");
       // Walks the templates backwards, so after the descending sort the least demanding option is
       // listed first. For example: "At least ID, or CALENDARID and ID should be specified in this
       // SQL statement."
@@ -1418,20 +1418,20 @@ namespace GoogleCalendarProvider {
         SimpleList<string> m = ExtractBetween(b[l], "{", "}");
         for (int q = 0; q < m.K(); q++) {
           h = true;
-          k.Eh(m.yO(q).ToUpper());
+          k.Append(m.yO(q).ToUpper());
           bool y = q >= m.K() - 1;
           if (!y) {
-            k.Eh(" and ");
+            k.Append(" and ");
           }
         }
 
         bool s = l <= 0;
         if (!s) {
-          k.Eh(", or ");
+          k.Append(", or ");
         }
       }
 
-      k.Eh(" should be specified in this SQL statement.");
+      k.Append(" should be specified in this SQL statement.");
       // Throws only if some template held a placeholder; otherwise returns an empty string.
       bool z = !h;
       if (!z) {
@@ -1554,8 +1554,8 @@ namespace GoogleCalendarProvider {
       AppendTableOtherAttributes(b, ac);
       TextBuffer af = new TextBuffer(h.Length * 200);
       TextBuffer ag = new TextBuffer();
-      af.Eh("<api:script xmlns:api=\"http://apiscript.com/ns?v1\" xmlns:xs=\"http://www.vendor.example/ns/rsbscript/2\" xmlns:other=\"http://apiscript.com/ns?v1\">\r\n");
-      af.Eh("  <api:info title=\"" + aa + "\" description=\"" + b.GetRemark() + "\"" + ac + ">\r\n");
+      af.Append("<api:script xmlns:api=\"http://apiscript.com/ns?v1\" xmlns:xs=\"http://www.vendor.example/ns/rsbscript/2\" xmlns:other=\"http://apiscript.com/ns?v1\">\r\n");
+      af.Append("  <api:info title=\"" + aa + "\" description=\"" + b.GetRemark() + "\"" + ac + ">\r\n");
       foreach (ColumnInfo ak in h) {
         bool am = false;
         try {
@@ -1566,14 +1566,14 @@ namespace GoogleCalendarProvider {
         }
 
         if (!am) {
-          af.Eh("    " + BuildColumnElement(ak, b.GetTableType(), ac, z, am) + "\r\n");
+          af.Append("    " + BuildColumnElement(ak, b.GetTableType(), ac, z, am) + "\r\n");
         } else {
-          ag.Eh("    " + BuildColumnElement(ak, b.GetTableType(), ac, z, am) + "\r\n");
+          ag.Append("    " + BuildColumnElement(ak, b.GetTableType(), ac, z, am) + "\r\n");
         }
       }
 
-      af.Eh(ag);
-      af.Eh("  </api:info>\r\n\r\n");
+      af.Append(ag);
+      af.Append("  </api:info>\r\n\r\n");
       bool bd = k == null;
       if (!bd) {
         string[] bh = k.getNames();
@@ -1586,21 +1586,21 @@ namespace GoogleCalendarProvider {
           } catch (KeywordException) {
           }
 
-          af.Eh("  <api:set attr=\"").Eh(ConnectionStringUtil.xx(ap, false, true)).Eh("\" value=\"").Eh(@as).Eh("\" />\r\n");
+          af.Append("  <api:set attr=\"").Append(ConnectionStringUtil.xx(ap, false, true)).Append("\" value=\"").Append(@as).Append("\" />\r\n");
         }
       }
 
-      af.Eh(BuildMethodScript("GET", l));
+      af.Append(BuildMethodScript("GET", l));
       // Views get only the GET block; other tables also get POST, MERGE, DELETE and GETDELETED.
       bd = ConnectionStringUtil.EqualsIgnoreCase(b.GetTableType(), "VIEW");
       if (!bd) {
-        af.Eh(BuildMethodScript("POST", m));
-        af.Eh(BuildMethodScript("MERGE", q));
-        af.Eh(BuildMethodScript("DELETE", s));
-        af.Eh(BuildMethodScript("GETDELETED", y));
+        af.Append(BuildMethodScript("POST", m));
+        af.Append(BuildMethodScript("MERGE", q));
+        af.Append(BuildMethodScript("DELETE", s));
+        af.Append(BuildMethodScript("GETDELETED", y));
       }
 
-      af.Eh("</api:script>");
+      af.Append("</api:script>");
       return af.ToString();
     }
 
@@ -1660,7 +1660,7 @@ namespace GoogleCalendarProvider {
         bool y = !q.ToLower().StartsWith("other:");
         if (!y) {
           string s = b.GetExtraInfo(q);
-          h.Eh(" " + q.ToLower() + "=\"" + ConnectionStringUtil.QO(s) + "\"");
+          h.Append(" " + q.ToLower() + "=\"" + ConnectionStringUtil.QO(s) + "\"");
         }
       }
     }
@@ -1674,7 +1674,7 @@ namespace GoogleCalendarProvider {
         bool y = !q.ToLower().StartsWith("other:");
         if (!y) {
           string s = b.GetExtraInfo(q);
-          h.Eh(" " + q.ToLower() + "=\"" + ConnectionStringUtil.QO(s) + "\"");
+          h.Append(" " + q.ToLower() + "=\"" + ConnectionStringUtil.QO(s) + "\"");
         }
       }
     }

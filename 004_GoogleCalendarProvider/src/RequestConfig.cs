@@ -914,67 +914,67 @@ namespace GoogleCalendarProvider
             TextBuffer a = new TextBuffer();
             if (hasStatusCode)
             {
-                a.Eh("StatusCode");
+                a.Append("StatusCode");
             }
             if (hasRequestHeaders)
             {
                 AppendSeparator(a);
-                a.Eh("RequestHeaders");
+                a.Append("RequestHeaders");
             }
             if (hasResponseHeaders)
             {
                 AppendSeparator(a);
-                a.Eh("ResponseHeaders");
+                a.Append("ResponseHeaders");
             }
             if (hasRequestLines)
             {
                 AppendSeparator(a);
-                a.Eh("RequestLines");
+                a.Append("RequestLines");
             }
             if (hasResponseLines)
             {
                 AppendSeparator(a);
-                a.Eh("ResponseLines");
+                a.Append("ResponseLines");
             }
             if (validateUrl)
             {
                 AppendSeparator(a);
-                a.Eh("ValidateUrl");
+                a.Append("ValidateUrl");
             }
             if (validateHttpMethod)
             {
                 AppendSeparator(a);
-                a.Eh("ValidateHttpMethod");
+                a.Append("ValidateHttpMethod");
             }
             if (ignoreOrder)
             {
                 AppendSeparator(a);
-                a.Eh("IgnoreOrder");
+                a.Append("IgnoreOrder");
             }
             if (caseSensitive)
             {
                 AppendSeparator(a);
-                a.Eh("CaseSensitive");
+                a.Append("CaseSensitive");
             }
             if (encodeRequest)
             {
                 AppendSeparator(a);
-                a.Eh("EncoderRequest");
+                a.Append("EncoderRequest");
             }
             if (encodeResponse)
             {
                 AppendSeparator(a);
-                a.Eh("EncoderResponse");
+                a.Append("EncoderResponse");
             }
             if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(lineSeparator)))
             {
                 AppendSeparator(a);
-                a.Eh("LineSeparator=").Eh(lineSeparator);
+                a.Append("LineSeparator=").Append(lineSeparator);
             }
             if (!(GoogleCalendarProvider.ConnectionStringUtil.IsNullOrEmpty(testFile)))
             {
                 AppendSeparator(a);
-                a.Eh("HttpTestFile=").Eh(testFile);
+                a.Append("HttpTestFile=").Append(testFile);
             }
             return a.ToString();
         }
@@ -982,7 +982,7 @@ namespace GoogleCalendarProvider
         {
             if (a.J() > 0)
             {
-                a.Eh(",");
+                a.Append(",");
             }
         }
     }
@@ -1117,23 +1117,23 @@ namespace GoogleCalendarProvider
                     TextBuffer stringBuffer = new TextBuffer();
                     if (z)
                     {
-                        stringBuffer.Eh("Server Certs:\r\n");
+                        stringBuffer.Append("Server Certs:\r\n");
                     }
                     else
                     {
-                        stringBuffer.Eh("Client Certs:\r\n");
+                        stringBuffer.Append("Client Certs:\r\n");
                     }
                     for (int i = 0; i < arrayList.K(); i++)
                     {
                         if (z)
                         {
-                            stringBuffer.Eh("Server Cert");
+                            stringBuffer.Append("Server Cert");
                         }
                         else
                         {
-                            stringBuffer.Eh("Client Cert");
+                            stringBuffer.Append("Client Cert");
                         }
-                        stringBuffer.Eh(GoogleCalendarProvider.ConnectionStringUtil.IE("{0}: [{1}]\r\n", new String[]{ i.ToString(), GoogleCalendarProvider.ConnectionStringUtil.Qx(arrayList.yO(i))}));
+                        stringBuffer.Append(GoogleCalendarProvider.ConnectionStringUtil.IE("{0}: [{1}]\r\n", new String[]{ i.ToString(), GoogleCalendarProvider.ConnectionStringUtil.Qx(arrayList.yO(i))}));
                     }
                     log.WriteLine(5, stringBuffer.ToString());
                 }

@@ -188,15 +188,15 @@ namespace GoogleCalendarProvider {
                         // Key values are joined with a NUL separator, so values "a","bc" and
                         // "ab","c" give different keys.
                         if (column.GetIsKey() && keyBuilder != null && value != null && value != DBNull.Value)
-                            keyBuilder.Eh(value.ToString()).Eh('\0');
+                            keyBuilder.Append(value.ToString()).Append('\0');
 
                         if (Logger != null) {
                             if (parameterLog == null)
                                 parameterLog = new TextBuffer();
                             else
-                                parameterLog.Eh(", ");
+                                parameterLog.Append(", ");
 
-                            parameterLog.Eh(MessageFormatter.Format("[Parameter Column:{0}, DataType:{1}, Value:{2}]", new object[] {column.GetColumnAlias(), column.GetDataType(), value != null ? value : "<NULL>"}));
+                            parameterLog.Append(MessageFormatter.Format("[Parameter Column:{0}, DataType:{1}, Value:{2}]", new object[] {column.GetColumnAlias(), column.GetDataType(), value != null ? value : "<NULL>"}));
                         }
 
                         values[i] = value;
@@ -291,9 +291,9 @@ namespace GoogleCalendarProvider {
                 // A session error message, when present, replaces the generic one that names the
                 // failing row number.
                 if (!ConnectionStringUtil.IsNullOrEmpty(Session.r()))
-                    message.Eh(Session.r()).Eh(Environment.NewLine);
+                    message.Append(Session.r()).Append(Environment.NewLine);
                 else
-                    message.Eh("Failed to cache row [").Eh(rowCount).Eh("] ").Eh(ConnectionStringUtil.On(ex)).Eh(Environment.NewLine);
+                    message.Append("Failed to cache row [").Append(rowCount).Append("] ").Append(ConnectionStringUtil.On(ex)).Append(Environment.NewLine);
                     
                 // The exception is built before rollback, so a rollback failure is added to the
                 // logged text only, not to the thrown message.
@@ -303,7 +303,7 @@ namespace GoogleCalendarProvider {
                     try {
                         RollbackTransaction(ref transaction);
                     } catch (Exception rollbackError) {
-                        message.Eh("Failed to rollback transaction ").Eh(ConnectionStringUtil.On(rollbackError)).Eh(Environment.NewLine);
+                        message.Append("Failed to rollback transaction ").Append(ConnectionStringUtil.On(rollbackError)).Append(Environment.NewLine);
                     }
                 }
 

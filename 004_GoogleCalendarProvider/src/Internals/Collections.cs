@@ -146,7 +146,6 @@ namespace GoogleCalendarProvider {
 		public TextBuffer(int capacity) { sb = new StringBuilder(capacity); }
 		public void D(int n) { sb.Length = n; }
 		public TextBuffer append(object o) { sb.Append(o); return this; }
-		public TextBuffer Eh(object o) { sb.Append(o); return this; }
 		public TextBuffer Append(object o) { sb.Append(o); return this; }
 		public int Length() { return sb.Length; }
 		public int J() { return sb.Length; }
