@@ -76,7 +76,7 @@ namespace FacebookConnector
         }
     }
     public void CollectResult(IParameterBag row) {
-        IResultRow hd = ((IResultRowSource)(object)row).F();
+        IResultRow hd = ((IResultRowSource)row).F();
         this.Rows.Add((object)hd);
     }
  }

@@ -79,7 +79,7 @@ namespace FacebookConnector
         }
         public void CollectResult(IParameterBag entity)
         {
-            IResultRow row = ((IResultRowSource)(object)entity).F();
+            IResultRow row = ((IResultRowSource)entity).F();
             Rows.Add(row);
         }
     }

@@ -78,7 +78,7 @@ namespace FacebookConnector {
     
     
 		public void CollectResult(IParameterBag b) {
-			IResultRow v = ((IResultRowSource)(object)b).F();
+			IResultRow v = ((IResultRowSource)b).F();
 			Rows.Add(v);
     }
   }
