@@ -3,9 +3,9 @@ using System.Collections.Generic;
 
 namespace FacebookConnector
 {
-	// Types that the first commit's interfaces of the socket, row-set and template components name
+	// Types that the part's interfaces of the socket, row-set and template components name
 	// (IConnectionCommands, IStreamReader, IRowSet ..., INodeFactory, IErrorSink ...) and that stand
-	// nowhere in it. Their callers use no member of them: each is the type alone.
+	// nowhere in its source. Their callers use no member of them: each is the type alone.
 
 	/// <summary>A row, as the row-set interfaces hand it (GetRow, GetRows, GetTable).</summary>
 	internal interface IRowData

@@ -1,4 +1,4 @@
-// Stands in for the schema-script runtime that isn't in the first commit: the members of the
+// Stands in for the schema-script runtime that the part's source lacks: the members of the
 // connection that DataAccessBase, RetryingExecutor and the CACHE statement read it by (its
 // options, settings and location, the columns of a statement's tables, its named results and the
 // writer of its last result, the cache database, the features it allows). They read the

@@ -1,4 +1,4 @@
-// Stands in for the schema-script runtime that isn't in the first commit: the keyword side of
+// Stands in for the schema-script runtime that the part's source lacks: the keyword side of
 // the script interpreter and its web host, as the restrict keyword (RestrictKeyword) uses it: a
 // keyword and its definition, the parsed script node and its attributes, the script's values, the
 // request context, the web request and response, the compiler's emitters. The parsed script, the

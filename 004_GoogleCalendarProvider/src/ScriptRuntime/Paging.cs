@@ -1,4 +1,4 @@
-// Stands in for the schema-script runtime that isn't in the first commit: what DataAccessBase
+// Stands in for the schema-script runtime that the part's source lacks: what DataAccessBase
 // runs a query through. A query becomes a request (QueryRequest) that the session manager turns
 // into an operation context (HttpClientHelper) over the request's values; a pager or a response
 // reader then runs the table's script procedure for its rows. The requests, contexts, collected

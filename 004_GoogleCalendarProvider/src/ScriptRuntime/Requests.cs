@@ -1,4 +1,4 @@
-// Stands in for the schema-script runtime that isn't in the first commit: the request pipeline
+// Stands in for the schema-script runtime that the part's source lacks: the request pipeline
 // RetryingExecutor runs in (a pipeline holding one request, the request's target and session,
 // the procedures of the scripts, the errors it retries on, the retry settings). The session of a
 // request is the part's operation context (HttpClientHelper): it runs an operation (Document) for

@@ -1,4 +1,4 @@
-// Stands in for the schema-script runtime that isn't in the first commit: the result side of
+// Stands in for the schema-script runtime that the part's source lacks: the result side of
 // DataAccessBase (and of the CACHE statement): the result writer's settings as the runtime sets
 // them, results that only carry columns and a count, a connection's named results, the visitors
 // that give a statement's columns their descriptions, and SELECT * made into a column list.

@@ -1,4 +1,4 @@
-// Stands in for the schema-script runtime that isn't in the first commit: the retry settings of a
+// Stands in for the schema-script runtime that the part's source lacks: the retry settings of a
 // connection (RetryPolicy.N: the first wait in milliseconds, J: the attempts) and the run of a
 // response reader that keeps the errors it meets (Run, GetErrors).
 using System;

@@ -1,4 +1,4 @@
-// Stands in for the schema-script runtime that isn't in the first commit: a request's session is
+// Stands in for the schema-script runtime that the part's source lacks: a request's session is
 // the part's operation context (HttpClientHelper). It runs an operation on a record (Xi), gives
 // its input record as a writable row (dn) and its values as a command's parameters (U); a
 // script procedure (bR) would need the script interpreter and is refused.

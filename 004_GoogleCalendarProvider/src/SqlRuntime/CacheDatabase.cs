@@ -1,4 +1,4 @@
-// Stands in for the SQL executor runtime that isn't in the first commit: the cache database's
+// Stands in for the SQL executor runtime that the part's source lacks: the cache database's
 // data access, which the CACHE statement writes through (CacheProvider names the ADO.NET
 // provider, CacheConnection its connection string). It creates the cache table from the
 // result's columns, drops, empties or widens it as the statement asks, and writes the rows with

@@ -1,4 +1,4 @@
-// Stands in for the SQL executor runtime that isn't in the first commit: what the CACHE
+// Stands in for the SQL executor runtime that the part's source lacks: what the CACHE
 // statement (CacheExecutor) runs on. The cache database is a data access over an ADO.NET
 // provider (CacheProvider, CacheConnection) that writes a result into a table through the cache
 // writers (RowCacheWriter: Upsert, Insert or TempTable); the result sets that wrap the rows to be

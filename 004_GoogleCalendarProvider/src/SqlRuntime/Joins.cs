@@ -1,4 +1,4 @@
-// Stands in for the query planner runtime that isn't in the first commit: what the client-side
+// Stands in for the query planner runtime that the part's source lacks: what the client-side
 // join cursor (JoinCursorBase) works with. The plan, its expression nodes and the page source are
 // the planner's own and are declared here as what the cursor calls on them (interfaces: nothing
 // in this build plans a join); the rows, records, buffers and maps the cursor makes hold their

@@ -1,4 +1,4 @@
-// Stands in for the query planner runtime that isn't in the first commit: what the formula column
+// Stands in for the query planner runtime that the part's source lacks: what the formula column
 // node, the plan executors and the query rewriters (FormulaColumnExpression.cs) are built on. The
 // column node base holds its column, definition and table and answers as a plain column of its
 // table; the plan's options (PlanOptions) hold the plan's settings and tables; the requests and

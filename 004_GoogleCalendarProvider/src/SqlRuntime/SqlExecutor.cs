@@ -1,4 +1,4 @@
-// Stands in for the SQL executor runtime that isn't in the first commit: the executor of one
+// Stands in for the SQL executor runtime that the part's source lacks: the executor of one
 // statement on a connection, the base of the CACHE statement's executor (CacheExecutor). AA runs
 // the steps in order: An prepares, Ak checks, AF sets up, Aj runs the statement and As handles its
 // result. A plain statement runs through the connection's data-access chain.
