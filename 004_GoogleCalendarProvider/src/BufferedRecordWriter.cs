@@ -26,9 +26,9 @@ namespace GoogleCalendarProvider
             int index = 0;
             while (index < this.pendingRows.c())
             {
-                var request = this.client.dW();
+                var request = this.client.getTableRow();
                 request.bG(this.pendingRows.S(index));
-                this.client.du();
+                this.client.next();
                 index++;
             }
             this.pendingRows = new RecordList<RecordList<object>>();
@@ -82,8 +82,8 @@ namespace GoogleCalendarProvider
                         this.columns.H(this.row.S(index), index);
                         index++;
                     }
-                    this.client.dW().setIgnoreCase(true);
-                    this.client.dW().setColumnMap(this.columns);
+                    this.client.getTableRow().setIgnoreCase(true);
+                    this.client.getTableRow().setColumnMap(this.columns);
                     this.headerDone = true;
                 }
                 else

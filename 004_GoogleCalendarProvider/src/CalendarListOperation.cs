@@ -28,10 +28,10 @@ namespace GoogleCalendarProvider {
 					this.calendarNames.Add(text.ToLower());
 				}
 				string text2 = record.getValue("id");
-				this.b.dW().setSelector("*");
-				this.b.Xb("TableName", text);
-				this.b.Xb("calendarid", text2);
-				this.b.du();
+				this.b.getTableRow().setSelector("*");
+				this.b.addColumn("TableName", text);
+				this.b.addColumn("calendarid", text2);
+				this.b.next();
 			}
 		}
 		public string GetRootElement()
@@ -56,7 +56,7 @@ namespace GoogleCalendarProvider {
 					url = url + "?pageToken=" + array[1];
 				}
 				this.dqz.setValue("url", url);
-				this.b.lA(new PagedRequestExecutor(), this.dqz, this);
+				this.b.executeDocument(new PagedRequestExecutor(), this.dqz, this);
 				flag = !ConnectionStringUtil.IsNullOrEmpty(this.nextPageToken);
 				flag2 = flag;
 			}

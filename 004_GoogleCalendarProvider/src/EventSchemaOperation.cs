@@ -8,56 +8,56 @@ namespace GoogleCalendarProvider {
 		}
 		private void AddColumn(string name, string dataType, string tableName, bool readOnly, string internalName, string description, bool nullable)
         {
-			this.b.Xb("ColumnName", name);
-			this.b.Xb("DataTypeName", dataType);
-			this.b.Xb("TableName", tableName);
-			this.b.Xb("other:internalncolumname", internalName);
-			this.b.Xb("Description", description);
-			this.b.Xb("IsReadOnly", "" + readOnly);
-			this.b.Xb("IsNullable", ConnectionStringUtil.mh(nullable));
+			this.b.addColumn("ColumnName", name);
+			this.b.addColumn("DataTypeName", dataType);
+			this.b.addColumn("TableName", tableName);
+			this.b.addColumn("other:internalncolumname", internalName);
+			this.b.addColumn("Description", description);
+			this.b.addColumn("IsReadOnly", "" + readOnly);
+			this.b.addColumn("IsNullable", ConnectionStringUtil.mh(nullable));
 			bool flag = name.Equals("Id");
 			if (flag) {
-				this.b.Xb("IsKey", "true");
+				this.b.addColumn("IsKey", "true");
 			}
 			else {
 				bool flag2 = name.Equals("SearchTerms");
 				if (flag2) {
-					this.b.Xb("IsPseudoColumn", "true");
+					this.b.addColumn("IsPseudoColumn", "true");
 				}
 				else {
 					bool flag3 = name.Equals("SingleEvents");
 					if (flag3) {
-						this.b.Xb("IsPseudoColumn", "true");
+						this.b.addColumn("IsPseudoColumn", "true");
 					}
 					else {
 						bool flag4 = name.Equals("AttendeesEmails");
 						if (flag4) {
-							this.b.Xb("other:commavalue", "attendees_email");
+							this.b.addColumn("other:commavalue", "attendees_email");
 						}
 						else {
 							bool flag5 = name.Equals("AttendeesResponseStatus");
 							if (flag5) {
-								this.b.Xb("other:commavalue", "attendees_responseStatus");
+								this.b.addColumn("other:commavalue", "attendees_responseStatus");
 							}
 							else {
 								bool flag6 = name.Equals("AttendeesDisplayNames");
 								if (flag6) {
-									this.b.Xb("other:commavalue", "attendees_displayName");
+									this.b.addColumn("other:commavalue", "attendees_displayName");
 								}
 								else {
 									bool flag7 = name.Equals("CalendarId");
 									if (flag7) {
-										this.b.Xb("other:mirrorvalue", "true");
+										this.b.addColumn("other:mirrorvalue", "true");
 									}
 									else {
 										bool flag8 = name.Equals("ReminderOverrideMethods");
 										if (flag8) {
-											this.b.Xb("other:commavalue", "reminders_overrides_method");
+											this.b.addColumn("other:commavalue", "reminders_overrides_method");
 										}
 										else {
 											bool flag9 = name.Equals("ReminderOverrideMinutes");
 											if (flag9) {
-												this.b.Xb("other:commavalue", "reminders_overrides_minutes");
+												this.b.addColumn("other:commavalue", "reminders_overrides_minutes");
 											}
 										}
 									}
@@ -67,12 +67,12 @@ namespace GoogleCalendarProvider {
 					}
 				}
 			}
-			this.b.du();
+			this.b.next();
 		}
 		public void Execute(HttpClientHelper context)
         {
 			this.g(context);
-			string text = context.dC("tablename");
+			string text = context.getValue("tablename");
 			this.AddColumn("Id", "string", text, true, "", "The Id of the event.", false);
 			this.AddColumn("CalendarId", "string", text, true, "", "Calendar Id", false);
 			this.AddColumn("Summary", "string", text, false, "", "The title of the event.", true);

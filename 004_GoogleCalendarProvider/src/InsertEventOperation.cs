@@ -9,8 +9,8 @@ namespace GoogleCalendarProvider {
 		public void Execute(HttpClientHelper context)
         {
 			base.v(context, EvdeFen.Sql.StatementType.INSERT);
-			this.dqz.setValue("alldayevent", context.dC("AllDayEvent"));
-			this.dqz.setValue("hasDates", "" + (!ConnectionStringUtil.IsNullOrEmpty(context.dC("StartDate")) && !ConnectionStringUtil.IsNullOrEmpty(context.dC("EndDate"))));
+			this.dqz.setValue("alldayevent", context.getValue("AllDayEvent"));
+			this.dqz.setValue("hasDates", "" + (!ConnectionStringUtil.IsNullOrEmpty(context.getValue("StartDate")) && !ConnectionStringUtil.IsNullOrEmpty(context.getValue("EndDate"))));
 			this.dqz.setValue("postdata", this.Q(this.dra.BuildColumnValues(this.F.GetStatement().GetColumns())));
 			this.dqz.setValue("url", "https://www.googleapis.com/calendar/v3" + this.dra.BuildQueryString());
 			this.dqz.setValue("requesttype", "POST");
@@ -18,16 +18,16 @@ namespace GoogleCalendarProvider {
 			if (!flag) {
 				this.dqz.setValue("repeatElementXPath", "/json");
 			}
-			this.b.lA(new PagedRequestExecutor(), this.dqz, this);
+			this.b.executeDocument(new PagedRequestExecutor(), this.dqz, this);
 			bool flag2 = this.results.c() > 0;
 			if (flag2) {
-				this.b.dW().setSelector(null);
-				this.b.dW().setValue("@affectedrows", "" + this.results.c());
-				this.b.du();
+				this.b.getTableRow().setSelector(null);
+				this.b.getTableRow().setValue("@affectedrows", "" + this.results.c());
+				this.b.next();
 				foreach (HttpHeaderSet current in this.results) {
-					this.b.dW().setColumnMap(current.getColumnMap());
-					this.b.dW().bG(current.getValues());
-					this.b.du();
+					this.b.getTableRow().setColumnMap(current.getColumnMap());
+					this.b.getTableRow().bG(current.getValues());
+					this.b.next();
 				}
 			}
 		}

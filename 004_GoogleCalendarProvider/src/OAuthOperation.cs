@@ -24,7 +24,7 @@ namespace GoogleCalendarProvider {
 				record.setValue("URL", record.getValue("url"));
 				record.setSelector("ggl:url");
 			}
-			this.b.du();
+			this.b.next();
 		}
 		public string GetRootElement()
         {
@@ -33,7 +33,7 @@ namespace GoogleCalendarProvider {
 		public void Execute(HttpClientHelper context)
         {
 			this.g(context);
-			string text = context.dC("operation");
+			string text = context.getValue("operation");
 			Document executor = null;
 			bool flag = !text.Equals("googleauthGetOAuthAccessToken");
 			if (!flag) {
@@ -52,7 +52,7 @@ namespace GoogleCalendarProvider {
 			}
 			this.ApplyAuthSettings(this.dqz);
 			try {
-				context.lA(executor, this.dqz, this);
+				context.executeDocument(executor, this.dqz, this);
 			}
 			catch (KeywordException ex)
             {

@@ -1168,7 +1168,7 @@ namespace GoogleCalendarProvider {
     }
 
     public static TableInfo GetTableInfo(HttpClientHelper b, string h, bool k) {
-      return FindTableInfo((IDataConnection)b.bA("connection"), null, null, h, k, false);
+      return FindTableInfo((IDataConnection)b.GetObject("connection"), null, null, h, k, false);
     }
 
     public static TableInfo FindTableInfo(IDataConnection b, string h, string k, string l, bool m, bool q) {

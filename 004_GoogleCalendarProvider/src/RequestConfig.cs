@@ -1148,8 +1148,8 @@ namespace GoogleCalendarProvider
             {
                 return z;
             }
-            String sslCertSetting = vkz.dC("sslcert");
-            String logFileSetting = vkz.dC("logfile");
+            String sslCertSetting = vkz.getValue("sslcert");
+            String logFileSetting = vkz.getValue("logfile");
             return VerifyCertificate(sslCertSetting, logFileSetting, bArr, z);
         }
         public static bool VerifyCertificate(String sslCert, String logFile, byte[] serverCert, bool accepted)

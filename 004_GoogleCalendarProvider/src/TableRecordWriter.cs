@@ -37,11 +37,11 @@ namespace GoogleCalendarProvider
                 }
                 try
                 {
-                    var request = this.client.dW();
+                    var request = this.client.getTableRow();
                     request.setIgnoreCase(true);
                     request.setColumnMap(this.columns);
                     request.bG(this.values);
-                    this.client.du();
+                    this.client.next();
                 }
                 catch (KeywordException ex)
                 {

@@ -104,7 +104,6 @@ namespace GoogleCalendarProvider {
 		public RecordList<HttpHeaderSet> getRows() { return rows; }
 
 		public object GetObject(string name) { return objects[name]; }
-		public object bA(string name) { return GetObject(name); }
 		public void SetObject(string name, object value) { objects[name] = value; }
 
 		/// <summary>
@@ -118,12 +117,7 @@ namespace GoogleCalendarProvider {
 			document.Execute(child);
 		}
 
-		// The short and the procedure-style names the operations use for the same members.
-		public string dC(string name) { return getValue(name); }
-		public HttpHeaderSet dW() { return getTableRow(); }
-		public void du() { next(); }
-		public void Xb(string name, string value) { addColumn(name, value); }
-		public void lA(Document document, HttpHeaderSet variables, IResultHandler resultHandler) { executeDocument(document, variables, resultHandler); }
+		// The procedure-style names the operations use for the same members.
 		public string GetInput(string name) { return getValue(name); }
 		public void SetOutput(string name, string value) { addColumn(name, value); }
 		public void PushOutput() { next(); }
