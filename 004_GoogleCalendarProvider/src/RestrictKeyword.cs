@@ -212,7 +212,7 @@ namespace GoogleCalendarProvider
                     input.setValue(AuthFields.v, authToken);
                     input.setValue(AuthFields.r, users);
                     input.setValue(AuthFields.U, roles);
-                    results = source.ls(ConfigFlags.cft, input, source.dG());
+                    results = source.ls(ConfigFlags.cft, input, source.getTableRow());
                     if (results != null && results.Length > 0)
                     {
                         result = results[0];
@@ -264,7 +264,7 @@ namespace GoogleCalendarProvider
                         login.setValue(AuthFields.B, scheme);
                         login.setValue(AuthFields.v, authToken);
                         login.setValue(AuthFields.c, "" + tokenInUrl);
-                        results = source.ls(ConfigFlags.cfs, login, source.dG());
+                        results = source.ls(ConfigFlags.cfs, login, source.getTableRow());
                         if (results != null && results.Length > 0)
                         {
                             result = results[0];
@@ -302,7 +302,7 @@ namespace GoogleCalendarProvider
                         input.setValue(AuthFields.s, resourcePath);
                         input.setValue(AuthFields.r, users);
                         input.setValue(AuthFields.U, roles);
-                        results = source.ls(ConfigFlags.cft, input, source.dG());
+                        results = source.ls(ConfigFlags.cft, input, source.getTableRow());
                         if (results != null && results.Length > 0)
                         {
                             result = results[0];

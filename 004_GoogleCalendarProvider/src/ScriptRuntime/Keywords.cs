@@ -213,9 +213,6 @@ namespace GoogleCalendarProvider
 		/// <summary>A new input row.</summary>
 		public HttpHeaderSet dF() { return new HttpHeaderSet(); }
 
-		/// <summary>The row being filled.</summary>
-		public HttpHeaderSet dG() { return getTableRow(); }
-
 		/// <summary>Calls a script with an input row: refused, the script interpreter isn't in this build.</summary>
 		public HttpHeaderSet[] ls(string script, HttpHeaderSet input, HttpHeaderSet output)
 		{
