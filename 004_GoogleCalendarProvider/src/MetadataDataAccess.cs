@@ -603,7 +603,7 @@ namespace GoogleCalendarProvider
             for (int i = 0; i < tables.g(); ++i)
             {
                 HttpHeaderSet row = RowFactory.CreateRow();
-                EvdeFen.Sql.TableInfo info = tables.S(i);
+                EvdeFen.Sql.TableInfo info = tables.GetAt(i);
                 row.setValue("CatalogName", info.GetCatalogName());
                 row.setValue("SchemaName", info.GetSchemaName());
                 row.setValue("TableName", info.GetTableName());
@@ -826,7 +826,7 @@ namespace GoogleCalendarProvider
             for (int i = 0; i < views.g(); ++i)
             {
                 HttpHeaderSet row = RowFactory.CreateRow();
-                EvdeFen.Sql.TableInfo info = views.S(i);
+                EvdeFen.Sql.TableInfo info = views.GetAt(i);
                 row.setValue("CatalogName", info.GetCatalogName());
                 row.setValue("SchemaName", info.GetSchemaName());
                 row.setValue("TableName", info.GetTableName());
@@ -873,7 +873,7 @@ namespace GoogleCalendarProvider
             // sorted.
             if (connection.Rj(EvdeFen.Sql.DbOptions.SortTables, true))
             {
-                tables.Q();
+                tables.Sort();
             }
 
             SimpleList<HttpHeaderSet> rows = new SimpleList<HttpHeaderSet>();
@@ -882,7 +882,7 @@ namespace GoogleCalendarProvider
                 // tablesViewsOrdinals is assumed to be built already, which happens when
                 // GetColumns runs for sys_tablesviews during query preparation.
                 CallbackList values = new CallbackList(tablesViewsOrdinals.U());
-                EvdeFen.Sql.TableInfo info = tables.S(i);
+                EvdeFen.Sql.TableInfo info = tables.GetAt(i);
                 values.Add(info.GetCatalogName());
                 values.Add(info.GetSchemaName());
                 values.Add(info.GetTableName());

@@ -1226,9 +1226,9 @@ namespace GoogleCalendarProvider {
 
       af = !s.ContainsName(l);
       if (!af) {
-        ac = s.N(l);
+        ac = s.GetByName(l);
       } else {
-        ac = y.N(l);
+        ac = y.GetByName(l);
       }
 
       return ac;

@@ -2,17 +2,13 @@ using EvdeFen.Sql;
 
 namespace GoogleCalendarProvider {
 	/// <summary>
-	/// The tables or views a connection lists, found by name (N) without regard to case; match
+	/// The tables or views a connection lists, found by name (GetByName) without regard to case; match
 	/// type 1001 keeps the tables that are not hidden.
 	/// </summary>
 	internal class TableCollection : ColumnCollection<TableInfo> {
 		public TableCollection(TableInfo[] tables) : base(tables ?? new TableInfo[0]) { }
 		public TableCollection() : base(new TableInfo[0]) { }
 
-		/// <summary>The table of that name.</summary>
-		public TableInfo N(string name) { return GetByName(name); }
-		public TableInfo S(int index) { return GetAt(index); }
-		public void Q() { Sort(); }
 
 		protected internal override string GetFieldValue(TableInfo t, string field) {
 			switch (field) { case "SchemaName": return t.GetSchemaName(); case "CatalogName": return t.GetCatalogName(); case "TableType": return t.GetTableType(); default: return t.GetTableName(); }
