@@ -818,12 +818,12 @@ namespace GoogleCalendarProvider
 			import.Add(row);
 
 			ResultSetWriter viewer = new ResultSetWriter(statement, props, null);
-			viewer.g(import);
+			viewer.SetRows(import);
 			viewer.M(writeResult.bpl);
-			viewer.L(false);
-			viewer.Q(true);
-			viewer.K(false);
-			viewer.T();
+			viewer.SetFullColumnNamesForJoins(false);
+			viewer.SetTableAliasAsPrefix(true);
+			viewer.SetJoinQuery(false);
+			viewer.Initialize();
 			return viewer;
 		}
 

@@ -82,13 +82,8 @@ namespace GoogleCalendarProvider
 			}
 		}
 
-		// The names CacheExecutor sets them by.
-		public void g(SimpleList<HttpHeaderSet> rows) { SetRows(rows); }
+		// The name CacheExecutor sets the count by (a long).
 		public void M(long count) { SetAffectedRows((int)count); }
-		public void L(bool value) { SetFullColumnNamesForJoins(value); }
-		public void Q(bool value) { SetTableAliasAsPrefix(value); }
-		public void K(bool value) { SetJoinQuery(value); }
-		public void T() { Initialize(); }
 	}
 
 	/// <summary>A result with no rows to read: the columns of its rows (if any) and a count of rows affected.</summary>
