@@ -278,7 +278,7 @@ namespace GoogleCalendarProvider
             if (joined != null && joined.K() != 0)
             {
                 SimpleList<IJoinRow> chained = new SimpleList<IJoinRow>();
-                chained.v(this.next == null ? joined : this.next.JoinAll(joined));
+                chained.AddRange(this.next == null ? joined : this.next.JoinAll(joined));
                 return chained;
             }
             return joined;
@@ -470,7 +470,7 @@ namespace GoogleCalendarProvider
                         SimpleList<IJoinRow> batch = this.FetchJoined(null, restart);
                         while (batch != null)
                         {
-                            this.GetResults().v(this.ApplyOrdering(batch, false));
+                            this.GetResults().AddRange(this.ApplyOrdering(batch, false));
                             // A non-join cursor stops once the batch size is reached, and any
                             // cursor stops at the row limit. The interrupted flag makes the next
                             // call resume instead of rewind.
@@ -486,7 +486,7 @@ namespace GoogleCalendarProvider
                     // When nothing else came back, rows that never matched in outer joins are
                     // emitted last.
                     if (this.GetResults().K() == 0)
-                        this.GetResults().v(this.ApplyOrdering(this.CollectRemaining(), false));
+                        this.GetResults().AddRange(this.ApplyOrdering(this.CollectRemaining(), false));
                 } while (!this.FlushOrdered(!this.interrupted));
                 this.GroupResults();
             }
@@ -496,7 +496,7 @@ namespace GoogleCalendarProvider
                 try
                 {
                     while (enumerator.MoveNext())
-                        this.GetResults().v(this.FetchJoined(enumerator.get_Current(), true));
+                        this.GetResults().AddRange(this.FetchJoined(enumerator.get_Current(), true));
                 }
                 finally
                 {
@@ -515,8 +515,8 @@ namespace GoogleCalendarProvider
         public SimpleList<IJoinRow> CollectRemaining()
         {
             SimpleList<IJoinRow> remaining = new SimpleList<IJoinRow>();
-            remaining.v(this.CollectUnmatchedOuter());
-            remaining.v(this.CollectUnmatchedInner());
+            remaining.AddRange(this.CollectUnmatchedOuter());
+            remaining.AddRange(this.CollectUnmatchedInner());
             SimpleList<IJoinRow> rows = remaining;
             if (this.next != null)
             {
@@ -526,10 +526,10 @@ namespace GoogleCalendarProvider
                     bool more = this.IsJoin() && this.next.CanFetchMore(true);
                     do
                     {
-                        chained.v(this.next.JoinAll(rows));
+                        chained.AddRange(this.next.JoinAll(rows));
                     } while (more && this.next.CanFetchMore(false));
                 }
-                chained.v(this.next.CollectRemaining());
+                chained.AddRange(this.next.CollectRemaining());
                 rows = chained;
             }
             return rows;

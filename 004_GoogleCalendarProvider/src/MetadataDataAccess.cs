@@ -443,7 +443,7 @@ namespace GoogleCalendarProvider
                             values.Add("True");
                             values.Add("True");
                             values.Add(name);
-                            properties.x(values.a(), PropertyDescriptorTable.v);
+                            properties.x(values.ToArray(), PropertyDescriptorTable.v);
                         }
                     }
 
@@ -1131,7 +1131,7 @@ namespace GoogleCalendarProvider
             else
             {
                 SimpleList<HttpHeaderSet> keys = ListPrimaryKeys(catalogName, schemaName, tableName);
-                keys.v(ListForeignKeys(catalogName, schemaName, tableName, columnName, 5, pseudoColumns, mappings));
+                keys.AddRange(ListForeignKeys(catalogName, schemaName, tableName, columnName, 5, pseudoColumns, mappings));
                 rows = keys;
             }
 

@@ -656,7 +656,7 @@ namespace GoogleCalendarProvider {
           }
         }
 
-        y = l.a();
+        y = l.ToArray();
       }
 
       return y;
@@ -1391,7 +1391,7 @@ namespace GoogleCalendarProvider {
         bool pending = q.IndexOf('{') != -1 || !(q.IndexOf('}') == -1);
         if (!pending) {
           b.Clear();
-          b.v(s);
+          b.AddRange(s);
           break;
         }
       }
@@ -1828,8 +1828,8 @@ namespace GoogleCalendarProvider {
       try {
         SimpleList<string> aa = ParseColumnMappings(l, q, s, y, ',');
         SimpleList<string> ac = ParseColumnMappings(m, q, s, y, ',');
-        z.v(aa);
-        z.v(ac);
+        z.AddRange(aa);
+        z.AddRange(ac);
       } catch (Exception af) {
         ak = k == null;
         if (!ak) {

@@ -572,7 +572,7 @@ namespace GoogleCalendarProvider
 
 		public void Sort()
 		{
-			this.Items.o(new Comparison<tv>(this.Compare));
+			this.Items.Sort(new Comparison<tv>(this.Compare));
 		}
 
 		/// <summary>
@@ -1112,7 +1112,7 @@ namespace GoogleCalendarProvider
 
 		public ColumnInfo[] ToArray()
 		{
-			return this.Items.a();
+			return this.Items.ToArray();
 		}
 
 		/// <summary>

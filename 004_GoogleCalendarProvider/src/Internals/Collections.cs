@@ -19,11 +19,8 @@ namespace GoogleCalendarProvider {
 		public void set(int index, T value) { this[index] = value; }
 		public int K() { return Count; }
 		public T yO(int index) { return this[index]; }
-		public T[] a() { return ToArray(); }
-		public void v(IEnumerable<T> items) { AddRange(items); }
 		/// <summary>Walks the items.</summary>
 		public ItemEnumerator<T> L() { return new ItemEnumerator<T>(GetEnumerator()); }
-		public void o(Comparison<T> comparison) { Sort(comparison); }
 		public void e(int index, T value) { this[index] = value; }
 		public int Size() { return Count; }
 		public T Get(int index) { return this[index]; }
