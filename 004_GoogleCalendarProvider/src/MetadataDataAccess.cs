@@ -787,7 +787,7 @@ namespace GoogleCalendarProvider
             SimpleList<HttpHeaderSet> rows = new SimpleList<HttpHeaderSet>();
             for (int i = 0; i < indexes.g(); ++i)
             {
-                EvdeFen.Sql.IndexInfo index = indexes.c(i);
+                EvdeFen.Sql.IndexInfo index = indexes.GetAt(i);
                 HttpHeaderSet row = RowFactory.CreateRow();
                 row.setValue("CatalogName", index.GetCatalogName());
                 row.setValue("SchemaName", index.GetSchemaName());
@@ -1219,7 +1219,7 @@ namespace GoogleCalendarProvider
             for (int i = 0; i < procedures.g(); ++i)
             {
                 HttpHeaderSet row = RowFactory.CreateRow();
-                EvdeFen.Sql.SpInfo info = procedures.B(i);
+                EvdeFen.Sql.SpInfo info = procedures.GetAt(i);
                 row.setValue("CatalogName", info.GetCatalogName());
                 row.setValue("SchemaName", info.GetSchemaName());
                 row.setValue("ProcedureName", info.GetProcedureName());
@@ -1260,7 +1260,7 @@ namespace GoogleCalendarProvider
             for (int i = 0; i < procedureParameters.g(); ++i)
             {
                 HttpHeaderSet row = RowFactory.CreateRow();
-                EvdeFen.Sql.SpParameterInfo info = procedureParameters.a(i);
+                EvdeFen.Sql.SpParameterInfo info = procedureParameters.GetAt(i);
                 row.setValue("CatalogName", info.GetCatalogName());
                 row.setValue("SchemaName", info.GetSchemaName());
                 row.setValue("ProcedureName", info.GetProcedureName());

@@ -55,30 +55,27 @@ namespace GoogleCalendarProvider {
 		public override int Compare(T t1, T t2) { return CompareNames(GetKeyName(t1), GetKeyName(t2)); }
 	}
 
-	/// <summary>The indexes of tables (c gives one).</summary>
+	/// <summary>The indexes of tables.</summary>
 	internal sealed class IndexInfoCollection : MetadataCollection<IndexInfo> {
 		public IndexInfoCollection(IndexInfo[] items) : base(items) { }
-		public IndexInfo c(int i) { return GetAt(i); }
 		protected internal override string GetKeyName(IndexInfo t) { return t.GetIndexName(); }
 		protected internal override string GetFieldValue(IndexInfo t, string field) {
 			switch (field) { case "SchemaName": return t.GetSchemaName(); case "TableName": return t.GetTableName(); default: return t.GetIndexName(); }
 		}
 	}
 
-	/// <summary>Procedures (B gives one).</summary>
+	/// <summary>Procedures.</summary>
 	internal sealed class ProcedureInfoCollection : MetadataCollection<SpInfo> {
 		public ProcedureInfoCollection(SpInfo[] items) : base(items) { }
-		public SpInfo B(int i) { return GetAt(i); }
 		protected internal override string GetKeyName(SpInfo t) { return t.GetProcedureName(); }
 		protected internal override string GetFieldValue(SpInfo t, string field) {
 			switch (field) { case "SchemaName": return t.GetSchemaName(); case "ProcedureType": return t.GetProcedureType(); default: return t.GetProcedureName(); }
 		}
 	}
 
-	/// <summary>Procedure parameters (a gives one).</summary>
+	/// <summary>Procedure parameters.</summary>
 	internal sealed class ParameterInfoCollection : MetadataCollection<SpParameterInfo> {
 		public ParameterInfoCollection(SpParameterInfo[] items) : base(items) { }
-		public SpParameterInfo a(int i) { return GetAt(i); }
 		protected internal override string GetKeyName(SpParameterInfo t) { return t.GetParameterName(); }
 		protected internal override string GetFieldValue(SpParameterInfo t, string field) {
 			switch (field) { case "SchemaName": return t.GetSchemaName(); case "ProcedureName": return t.GetProcedureName(); default: return t.GetParameterName(); }
