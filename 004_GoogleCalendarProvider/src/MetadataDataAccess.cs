@@ -2325,7 +2325,7 @@ namespace GoogleCalendarProvider
         private static bool SupportsEnhancedSql(NativeConnection2 nativeConnection)
         {
             bool supported = false;
-            EvdeFen.Sql.IDataAccess access = nativeConnection.AP();
+            EvdeFen.Sql.IDataAccess access = nativeConnection.GetDataAccess();
             while (access != null)
             {
                 if (access is IEnhancedSqlAccess)

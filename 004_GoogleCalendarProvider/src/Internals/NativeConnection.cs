@@ -127,7 +127,6 @@ namespace GoogleCalendarProvider {
 		/// <summary>Whether the provider supports a feature (ProviderSettings.GetSupportedFeatures).</summary>
 		public bool iy(string feature) { return ("," + ProviderSettings.GetSupportedFeatures()).IndexOf("," + feature + ",", StringComparison.OrdinalIgnoreCase) >= 0; }
 
-		public IDataAccess AP() { return GetDataAccess(); }
 		public CatalogInfo[] Y() { return GetDataAccess().GetCatalogs(); }
 		public SchemaInfo[] N(string catalog) { return GetDataAccess().GetSchemas(catalog); }
 		public ColumnInfoCollection p(string catalog, string schema, string table) { return new ColumnInfoCollection(GetColumns(catalog, schema, table)); }
