@@ -398,7 +398,7 @@ namespace GoogleCalendarProvider
 			lock (openTransactions) {
 				floorKey = StringUtil.mW(transactionId);
 				if (openTransactions.ContainsKey (floorKey)) {
-					activeTransaction = openTransactions.D(floorKey);
+					activeTransaction = openTransactions.getValue(floorKey);
 				} 
 				else {
 					throw ErrorFactory.T("ExecutionException", "The transaction [{0}] does not exist.", transactionId);
@@ -430,7 +430,7 @@ namespace GoogleCalendarProvider
 			lock (openTransactions) {
 				floorKey = StringUtil.mW(transactionId);
 				if (openTransactions.ContainsKey (floorKey)) {
-					activeTransaction = openTransactions.D(floorKey);
+					activeTransaction = openTransactions.getValue(floorKey);
 				} 
 				else {
 					throw ErrorFactory.T("ExecutionException", "The transaction [{0}] does not exist.", transactionId);
@@ -531,7 +531,7 @@ namespace GoogleCalendarProvider
 					tableMetadataCache.x(targetTableName, new ColumnInfoCollection(E.GetColumns(targetTable.GetCatalog(), targetTable.GetSchema(), targetTable.GetName())));
 				}
 
-				destinationTableMeta = tableMetadataCache.D(targetTableName);
+				destinationTableMeta = tableMetadataCache.getValue(targetTableName);
 			}
 
 			SqlBuilder builder = SqlBuilder.CreateBuilder();
@@ -719,7 +719,7 @@ namespace GoogleCalendarProvider
 			{
 				if (openTransactions.ContainsKey(transactionKey))
 				{
-					return openTransactions.D(transactionKey);
+					return openTransactions.getValue(transactionKey);
 				}
 			}
 			return null;

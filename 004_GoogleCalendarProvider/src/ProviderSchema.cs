@@ -101,7 +101,7 @@ namespace GoogleCalendarProvider {
 			string res = null;
 			if(string.IsNullOrEmpty(a)) return res;
 			var key = a.ToUpperInvariant();
-			if(current.ContainsKey(key)) res = current.D(key);
+			if(current.ContainsKey(key)) res = current.getValue(key);
 			return res;
 		}
 		
@@ -136,7 +136,7 @@ namespace GoogleCalendarProvider {
 		public static ProviderSchema GetSchema(string name) {
 			var key = name.ToUpper();
 			ProviderSchema res = new ProviderSchema();
-			if(cache.ContainsKey(key)) res.current = cache.D(key);
+			if(cache.ContainsKey(key)) res.current = cache.getValue(key);
 			return res;
 		}
 	}

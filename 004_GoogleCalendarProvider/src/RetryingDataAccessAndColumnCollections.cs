@@ -793,7 +793,7 @@ namespace GoogleCalendarProvider
 			string text = (name != null) ? name.ToUpper() : "";
 			if (this.indexByKey.ContainsKey(text))
 			{
-				int index = this.indexByKey.D(text);
+				int index = this.indexByKey.getValue(text);
 				return this.Items.yO(index);
 			}
 			this.ThrowKeyNotFound(name);
@@ -1148,7 +1148,7 @@ namespace GoogleCalendarProvider
 							// "EVENTS" share one entry.
 							if (dictionary.ContainsKey(text.ToUpper()))
 							{
-								list2 = dictionary.D(text.ToUpper());
+								list2 = dictionary.getValue(text.ToUpper());
 							}
 							else
 							{

@@ -99,7 +99,6 @@ namespace GoogleCalendarProvider {
 		public void x(TKey key, TValue value) { this[key] = value; }
 		public TValue Get(TKey key) { return getValue(key); }
 		public void Put(TKey key, TValue value) { this[key] = value; }
-		public TValue D(TKey key) { return getValue(key); }
 		public int g() { return Count; }
 		/// <summary>Walks the keys.</summary>
 		public NodeEnumerator L() { return new NodeEnumerator(Keys.GetEnumerator()); }
