@@ -407,7 +407,7 @@ namespace GoogleCalendarProvider
 				activeTransaction.CommitTransaction();
 				activeTransaction.Disconnect();
 
-				openTransactions.o(floorKey);
+				openTransactions.Remove(floorKey);
 			}
 			
 			if (awe != null)
@@ -439,7 +439,7 @@ namespace GoogleCalendarProvider
 				activeTransaction.RollbackTransaction();
 				activeTransaction.Disconnect();
 
-				openTransactions.o(floorKey);
+				openTransactions.Remove(floorKey);
 			}
 
 			if (awe != null)

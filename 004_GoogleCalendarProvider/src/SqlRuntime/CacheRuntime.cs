@@ -24,9 +24,6 @@ namespace GoogleCalendarProvider
 	internal class CaseInsensitiveMap<TKey, TValue> : KeyedRows<TKey, TValue>
 	{
 		public CaseInsensitiveMap() : base((IEqualityComparer<TKey>)StringComparer.OrdinalIgnoreCase) { }
-
-		/// <summary>Takes a key off.</summary>
-		public void o(TKey key) { Remove(key); }
 	}
 
 	/// <summary>A data access that writes a result into a table (V).</summary>
