@@ -622,7 +622,7 @@ namespace FacebookConnector {
     }
     /// <summary> Serializes the memory to the output stream / file / memory </summary>
     protected internal virtual void EmitNode(ElementNode f) {
-      this.Writer.G(f.r());
+      this.Writer.Begin(f.r());
       CountingMap<string, System.Int32> q = f.V();
       CountingMap<string, System.Int32> z = new CountingMap<string, System.Int32>();
       CountingMap<string, TextBuilder> ab = new CountingMap<string, TextBuilder>();
@@ -648,7 +648,7 @@ namespace FacebookConnector {
       if (this.Writer.q()) {
         recordCount++;
       }
-      this.Writer.l();
+      this.Writer.End();
       base.FlushPages();
     }
 

@@ -109,7 +109,7 @@ namespace FacebookConnector
 			// then surfaces a stored parse error.
 			if (this.Writer.d() || this.Writer.q())
 			{
-				this.Writer.l();
+				this.Writer.End();
 				FlushPages();
 			}
 			this.Writer.I();
@@ -245,7 +245,7 @@ namespace FacebookConnector
 				}
 				if (PendingRepeat && !this.Writer.d() && PathBuffer.W() == 0)
 				{
-					this.Writer.G("/");
+					this.Writer.Begin("/");
 				}
 				PushPath("/" + ElementName);
 				path = PathBuffer.ToString();
@@ -259,7 +259,7 @@ namespace FacebookConnector
 							// Entering a different wildcard match ends the previous row before a
 							// new one starts.
 							FlushPages();
-							this.Writer.G(wildcardPath);
+							this.Writer.Begin(wildcardPath);
 							if (includeRepeatPath)
 							{
 								TextBuilder repeatPath = new TextBuilder();
@@ -302,12 +302,12 @@ namespace FacebookConnector
 					FlushPages();
 					if (includeRepeatPath && !this.Writer.G().Equals(path))
 					{
-						this.Writer.G(path);
+						this.Writer.Begin(path);
 						this.Writer.M(path + "[_repeatpath]", "_repeatpath", path);
 					}
 					else
 					{
-						this.Writer.G(path);
+						this.Writer.Begin(path);
 					}
 				}
 				if (this.NeedsRepeatFlush)
@@ -351,7 +351,7 @@ namespace FacebookConnector
 					{
 						WriteElementValue(ElementName);
 					}
-					this.Writer.l();
+					this.Writer.End();
 					written = true;
 				}
 				catch (System.Exception ex)

@@ -442,10 +442,10 @@ namespace FacebookConnector
 	}
 
 	/// <summary>
-	/// The rows a JSON or XML stream builds: Begin (G(path)) opens a row at a repeat path (G gives
+	/// The rows a JSON or XML stream builds: Begin(path) opens a row at a repeat path (G gives
 	/// it, d tells one is open), M(path, column, value) sets a mapped column, P(path, value) a column
 	/// named by its path (a name set twice gathers a list), k(path) names a column before its value,
-	/// End (l) queues the row; q() takes the next queued row, whose values C and name positions y
+	/// End queues the row; q() takes the next queued row, whose values C and name positions y
 	/// give; M() the column of each path set; I() drops every row. all and X are the writer flag
 	/// sets the XML readers name as defaults (every flag, none).
 	/// </summary>
@@ -453,9 +453,6 @@ namespace FacebookConnector
 	{
 		public static int all = ~0;
 		public static int X = 0;
-
-		public void G(string rowPath) { Begin(rowPath); }
-		public void l() { End(); }
 
 		public void I()
 		{
