@@ -75,7 +75,7 @@ namespace FacebookConnector {
 			bool notSession = !(dataConnection is ConnectionSession);
 			if (!notSession) {
 				this.connection = ((ConnectionSession)dataConnection);
-				this.dataTypeExtension = this.connection.aq();
+				this.dataTypeExtension = this.connection.GetTypeExtension();
 			}
 		}
 		/// <summary>
@@ -1807,7 +1807,7 @@ namespace FacebookConnector {
 		/// </summary>
 		private static bool SupportsEnhancedSql(ConnectionSession session) {
 			bool result = false;
-			IDataAccess dataAccess = session.vn();
+			IDataAccess dataAccess = session.GetNext();
 			while (dataAccess != null) {
 				if (dataAccess is EnhancedSqlMarker) {
 					result = true;

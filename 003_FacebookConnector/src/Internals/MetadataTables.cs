@@ -13,9 +13,6 @@ namespace FacebookConnector
 	/// </summary>
 	internal partial class ConnectionSession
 	{
-		/// <summary>The data type extension (aq).</summary>
-		public IDataTypeExtension aq() { return GetTypeExtension(); }
-
 		/// <summary>The catalogs (d).</summary>
 		public CatalogInfo[] d() { return GetNext().GetCatalogs(); }
 
@@ -103,9 +100,6 @@ namespace FacebookConnector
 
 		/// <summary>A text option of the connector, or the default (ts).</summary>
 		public string ts(DbOptions option, string defaultValue) { return ConnectorConfiguration.optionBuilder.GetConfigAsString(option, defaultValue); }
-
-		/// <summary>The head of the data-access chain (vn).</summary>
-		public IDataAccess vn() { return GetNext(); }
 
 		/// <summary>The connection the cache status (the replications) is kept at (sJ).</summary>
 		public string sJ() { return GetConnectionProperty("CacheStatusConnection"); }
