@@ -26,7 +26,7 @@ namespace FacebookConnector
 
         buffer.Fg("<?xml version=\"1.0\" encoding=\"UTF-8\"?>\r\n");
         buffer.Fg("<error xmlns=\"http://schemas.microsoft.com/ado/2007/08/dataservices/metadata\">\r\n");
-        buffer.Fg(Indent + "<code>" + PathUtil.EscapeXml(e.L()) + "</code>\r\n");
+        buffer.Fg(Indent + "<code>" + PathUtil.EscapeXml(e.GetCode()) + "</code>\r\n");
         buffer.Fg(Indent + "<message xml:lang=\"en-US\">" + PathUtil.EscapeXml(e.k()) + "</message>\r\n");
         buffer.Fg ("</error>");
 

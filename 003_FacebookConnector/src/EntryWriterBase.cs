@@ -288,7 +288,7 @@ namespace FacebookConnector
 
         Output.Fg("<?xml version=\"1.0\" encoding=\"UTF-8\"?>\r\n");
         Output.Fg("<error xmlns=\"http://schemas.microsoft.com/ado/2007/08/dataservices/metadata\">\r\n");
-        Output.Fg("<code>" + PathUtil.EscapeXml(error.L()) + "</code>\r\n");
+        Output.Fg("<code>" + PathUtil.EscapeXml(error.GetCode()) + "</code>\r\n");
         Output.Fg("<message>" + PathUtil.EscapeXml(error.k()) + "</message>\r\n");
         Output.Fg ("</error>");
 

@@ -32,7 +32,7 @@ namespace FacebookConnector
 
     protected internal override void WriteErrorBody(ExecutionContext context, DateException error)
     {
-      string c = JsonHelper.EscapeJson (error.L ());
+      string c = JsonHelper.EscapeJson (error.GetCode ());
       string e = JsonHelper.EscapeJson (error.k ());
 
       Output.Fg("{\r\n");

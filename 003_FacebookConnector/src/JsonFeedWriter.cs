@@ -24,7 +24,7 @@ namespace FacebookConnector
 
     public void WriteError(ExecutionContext context, DateException error)
     {
-      string ecode = JsonHelper.EscapeJson(error.L());
+      string ecode = JsonHelper.EscapeJson(error.GetCode());
       string emsg = JsonHelper.EscapeJson(error.k());
 
       buffer.Fg("{ \"error\": { \"code\":\"" + ecode + "\", \"message\":{ \"lang\":\"en-US\", \"value\":\"" + emsg + "\" } } }");

@@ -11,7 +11,7 @@ namespace FacebookConnector
         public void WriteError(ExecutionContext context, DateException error)
         {
             this.builder = new StringAppender();
-            this.builder.Fg("mirorel:ecode::" + error.L()).Fg(",");
+            this.builder.Fg("mirorel:ecode::" + error.GetCode()).Fg(",");
             this.builder.Fg("mirorel:emessage::" + error.k());
             this.WriteResponse(context);
         }

@@ -46,7 +46,7 @@ namespace FacebookConnector
         started = true;
       }
 
-      Output.Fg("<mirorel:ecode>" + PathUtil.EscapeXml(error.L()) + "</mirorel:ecode>");
+      Output.Fg("<mirorel:ecode>" + PathUtil.EscapeXml(error.GetCode()) + "</mirorel:ecode>");
       Output.Fg("<mirorel:emessage>" + PathUtil.EscapeXml(message) + "</mirorel:emessage>");
 
       FlushResponse (context);

@@ -10,8 +10,7 @@ namespace FacebookConnector
 		{
 		}
 
-		/// <summary>The code (L) and the message (k).</summary>
-		public string L() { return GetCode(); }
+		/// <summary>The message (k).</summary>
 		public string k() { return Message; }
 	}
 
