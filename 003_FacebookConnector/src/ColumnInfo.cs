@@ -44,15 +44,12 @@ namespace FacebookConnector
         string GetValue(int i, int i2);
         int GetInt(int i);
         /// <summary>
-        /// The older operations call AddValue as Fe(name, value), CopyFrom as Fe(row), Remove as Fc
-        /// ("*" every name), the count of a name's values as FY; Fd sets whether names are stored
+        /// The older operations call AddValue as Fe(name, value), CopyFrom as Fe(row); Fd sets whether names are stored
         /// under their column form (StringHelper.Dr), Fw gives the name a value is stored under,
         /// FT the row's attribute map.
         /// </summary>
         void Fe(string str, string str2);
         void Fe(ColumnInfo column);
-        void Fc(string str);
-        int FY(string str);
         void Fd(bool z);
         string Fw(string str);
         CaseInsensitiveMap FT();

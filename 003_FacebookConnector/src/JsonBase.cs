@@ -298,7 +298,7 @@ namespace FacebookConnector {
 					if (IsRootMode()) {
 						row.Fd(true);
 					}
-					row.Fc("*");
+					row.Remove("*");
 					row.Fe(PendingNodes.i(i));
 				}
 				KeyEnumerator keys = ElementValues.i();
@@ -909,9 +909,9 @@ namespace FacebookConnector {
 				int index = Tracker.N().V(depth - 1);
 				int count;
 				if (IsRootMode()) {
-					count = node.FY(node.Fw(column));
+					count = node.GetInt(node.Fw(column));
 				} else {
-					count = node.FY(column);
+					count = node.GetInt(column);
 				}
 				for (int i = count; i < index; i++) {
 					if (IsRootMode()) {

@@ -29,7 +29,7 @@ namespace FacebookConnector {
     public void Release(){context=null;records=null;}
     public void Process(ColumnInfo a){
     if(!convertBooleans){
-    ((RecordWrapper)(object)a).J(true);records.Add(a);count++;
+    ((RecordWrapper)(object)a).SetReadOnly(true);records.Add(a);count++;
     }else{
     if(context!=null&&records!=null){
     if(count==0){
