@@ -44,12 +44,10 @@ namespace FacebookConnector
         string GetValue(int i, int i2);
         int GetInt(int i);
         /// <summary>
-        /// The older operations call AddValue as Fe(name, value), CopyFrom as Fe(row); Fd sets whether names are stored
+        /// Fd sets whether names are stored
         /// under their column form (StringHelper.Dr), Fw gives the name a value is stored under,
         /// FT the row's attribute map.
         /// </summary>
-        void Fe(string str, string str2);
-        void Fe(ColumnInfo column);
         void Fd(bool z);
         string Fw(string str);
         CaseInsensitiveMap FT();

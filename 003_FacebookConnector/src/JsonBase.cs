@@ -299,16 +299,16 @@ namespace FacebookConnector {
 						row.Fd(true);
 					}
 					row.Remove("*");
-					row.Fe(PendingNodes.i(i));
+					row.CopyFrom(PendingNodes.i(i));
 				}
 				KeyEnumerator keys = ElementValues.i();
 				while (keys.Fu()) {
 					string key = (string)keys.Fm();
 					foreach (string value in ElementValues.t(key)) {
 						if (batched) {
-							PendingNodes.i(i).Fe(key, value);
+							PendingNodes.i(i).AddValue(key, value);
 						} else {
-							row.Fe(key, value);
+							row.AddValue(key, value);
 						}
 					}
 				}
@@ -316,9 +316,9 @@ namespace FacebookConnector {
 				while (keys.Fu()) {
 					string key = (string)keys.Fm();
 					if (batched) {
-						PendingNodes.i(i).Fe(key, PendingValueBuffers.t(key).ToString());
+						PendingNodes.i(i).AddValue(key, PendingValueBuffers.t(key).ToString());
 					} else {
-						row.Fe(key, PendingValueBuffers.t(key).ToString());
+						row.AddValue(key, PendingValueBuffers.t(key).ToString());
 					}
 				}
 				if (Handler == null) {
@@ -879,12 +879,12 @@ namespace FacebookConnector {
 				if (padMissingValues) {
 					PadColumn(target, ElementPrefix + ":" + name);
 				}
-				target.Fe(ElementPrefix + ":" + name, value);
+				target.AddValue(ElementPrefix + ":" + name, value);
 			} else {
 				if (padMissingValues) {
 					PadColumn(target, name);
 				}
-				target.Fe(name, value);
+				target.AddValue(name, value);
 			}
 			ValueBuffer.X(0);
 			LastValueNull = true;
@@ -915,9 +915,9 @@ namespace FacebookConnector {
 				}
 				for (int i = count; i < index; i++) {
 					if (IsRootMode()) {
-						node.Fe(column, (string)null);
+						node.AddValue(column, (string)null);
 					} else {
-						node.Fe(column, "");
+						node.AddValue(column, "");
 					}
 				}
 			}

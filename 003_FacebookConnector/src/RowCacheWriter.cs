@@ -36,7 +36,7 @@ namespace FacebookConnector {
     // The first row fixes the template and reads the column names and xs:type attributes from it.
     // Boolean columns are only taken when both lists have the same length, so a mismatched schema
     // leaves no boolean columns.
-    template=context.Fd();template.Fe(context.Fe());ResultRow row=((RecordWrapper)(object)template).t();types=row.Br("info:attr@xs:type",false);names=row.Br("info:attr@name",false);booleanColumns=new ElementList();if(types!=null&&names!=null&&types.y()==names.y()){for(int i=0;i<types.y();i++){if(types.V(i).ToString().ToLower().StartsWith("bool")){
+    template=context.Fd();template.CopyFrom(context.Fe());ResultRow row=((RecordWrapper)(object)template).t();types=row.Br("info:attr@xs:type",false);names=row.Br("info:attr@name",false);booleanColumns=new ElementList();if(types!=null&&names!=null&&types.y()==names.y()){for(int i=0;i<types.y();i++){if(types.V(i).ToString().ToLower().StartsWith("bool")){
     booleanColumns.Add(names.V(i));
     }}}}else if(!ignoreSchema){
     // For later rows, unless the schema is ignored, boolean columns are gathered again from every
