@@ -167,7 +167,7 @@ namespace FacebookConnector {
                 if (isArray) {
                   // The index is read from the element stack two levels down, which is the repeat
                   // counter of the parent of the element just pushed.
-                  System.String ai = ah + "[" + ElementStack.I(ElementStack.P() - 2) + "]";
+                  System.String ai = ah + "[" + ElementStack.GetCount(ElementStack.Size() - 2) + "]";
                   if (keyPaths.ContainsKey(ai)) {
                     if (pathStack.b() || !pathStack.j(ai)) {
                       pathStack.x(ai);
@@ -307,7 +307,7 @@ namespace FacebookConnector {
           }
         }
         if (HasTrailingRepeat) {
-          System.String z = q + "[" + ElementStack.A() + "]";
+          System.String z = q + "[" + ElementStack.PeekCount() + "]";
           if (pendingPaths.ContainsKey(z)) {
             pendingPaths.Remove(z);
           }
@@ -334,7 +334,7 @@ namespace FacebookConnector {
         if (RepeatPathBuffer.W() > 0) {
           // An index suffix is added only for a non-zero element-stack count, matching the form
           // the cursor path was created with.
-          f = RepeatPathBuffer.ToString() + (ElementStack.A() > 0 ? "[" + ElementStack.A() + "]" : "") + "/" + q;
+          f = RepeatPathBuffer.ToString() + (ElementStack.PeekCount() > 0 ? "[" + ElementStack.PeekCount() + "]" : "") + "/" + q;
         }
         else {
           f = this.PathBuffer.ToString() + "/" + q;
@@ -403,7 +403,7 @@ namespace FacebookConnector {
               if (HasTrailingRepeat) {
                 // The parent-level repeat index comes from two levels down the element stack, the
                 // same as in the start-element key-path check.
-                System.String ah = f + "[" + ElementStack.I(ElementStack.P() - 2) + "]";
+                System.String ah = f + "[" + ElementStack.GetCount(ElementStack.Size() - 2) + "]";
                 if (Paths.ContainsKey(ah)) {
                   if (pathStack.b() || !pathStack.j(ah)) {
                     pathStack.x(ah);
@@ -444,7 +444,7 @@ namespace FacebookConnector {
           // A new cursor opens only for a mapped path whose full element path has not yet been
           // emitted.
           if (Paths.ContainsKey(al) && !EmittedPaths.ContainsKey(this.PathBuffer.ToString())) {
-            if (ElementStack.A() > 0) {
+            if (ElementStack.PeekCount() > 0) {
               if (!linkedPaths.ContainsKey(al)) {
                 // On the first indexed sighting, the path is linked to the current record root and
                 // registered with the writer. Any open cursor value is saved as its own sibling
