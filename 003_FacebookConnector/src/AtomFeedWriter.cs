@@ -22,7 +22,7 @@ namespace FacebookConnector
     {
       try
       {
-        dt.p("").Bz("Content-Type", "application/xml;charset=utf-8");
+        dt.p("").Set("Content-Type", "application/xml;charset=utf-8");
 
         buffer.Fg("<?xml version=\"1.0\" encoding=\"UTF-8\"?>\r\n");
         buffer.Fg("<error xmlns=\"http://schemas.microsoft.com/ado/2007/08/dataservices/metadata\">\r\n");
@@ -51,10 +51,10 @@ namespace FacebookConnector
     { 
       ResultRow ci = context.f();
 
-      if (ci != null && ci.N("odata:title") != null)
+      if (ci != null && ci.GetValue("odata:title") != null)
       {
-        title = ci.N("odata:title");
-        container = ci.N("odata:container");
+        title = ci.GetValue("odata:title");
+        container = ci.GetValue("odata:container");
 
         if (context.aqf.g.J() > 0)
         {
@@ -92,7 +92,7 @@ namespace FacebookConnector
         PropertyDescriptor prop = (PropertyDescriptor)metadata.apo.X(i);
 
         string name = prop.j;
-        string nval = ci.N(name);
+        string nval = ci.GetValue(name);
 
         if (nval != null)
         {

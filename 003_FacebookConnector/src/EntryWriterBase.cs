@@ -63,8 +63,8 @@ namespace FacebookConnector
       KeyBuffer.X(0);
       KeyBuffer.Fg("(");
 
-      if (keyName != null && !PathUtil.IsNullOrEmpty(row.N(keyName)))
-        KeyValue = PathUtil.EscapeXml(row.N(keyName));
+      if (keyName != null && !PathUtil.IsNullOrEmpty(row.GetValue(keyName)))
+        KeyValue = PathUtil.EscapeXml(row.GetValue(keyName));
       else
         KeyValue = string.Concat(RowIndex);
 
@@ -116,7 +116,7 @@ namespace FacebookConnector
       if (RequestParams == null)
         RequestParams = context.f();
 
-      method = RequestParams.N("");
+      method = RequestParams.GetValue("");
 
       if (context.aqf.g.J() > 0)
       {
@@ -133,10 +133,10 @@ namespace FacebookConnector
           metadata = (EntityMetadata)context.aqf.V.t(opName);
       }
 
-      if (RequestParams != null && RequestParams.N("odata:title") != null)
+      if (RequestParams != null && RequestParams.GetValue("odata:title") != null)
       {
-        EntityName = RequestParams.N("odata:title");
-        BaseUri = RequestParams.N("odata:link");
+        EntityName = RequestParams.GetValue("odata:title");
+        BaseUri = RequestParams.GetValue("odata:link");
 
         if (BaseUri == null)
           BaseUri = "";
@@ -183,12 +183,12 @@ namespace FacebookConnector
         }
       }
 
-      keyName = RequestParams.N("odata:key");
+      keyName = RequestParams.GetValue("odata:key");
 
       if (keyName != null && keyName.IndexOf(':') > -1)
         keyName = StringOps.Substring(keyName, keyName.IndexOf(':') + 1);
 
-      container = RequestParams.N("odata:container");
+      container = RequestParams.GetValue("odata:container");
     }
 
     public void WriteRow(ExecutionContext context, ResultRow row)
@@ -274,8 +274,8 @@ namespace FacebookConnector
       {
         if (context.p("") != null)
         {
-          context.p ("").Bz ("Location", BaseUri + EntityName + key);
-          context.p ("_response").Bz ("statuscode", "201");
+          context.p ("").Set ("Location", BaseUri + EntityName + key);
+          context.p ("_response").Set ("statuscode", "201");
         }
       }
     }
@@ -284,7 +284,7 @@ namespace FacebookConnector
     {
       try
       {
-        context.p("").Bz("Content-Type", "application/xml;charset=utf-8");
+        context.p("").Set("Content-Type", "application/xml;charset=utf-8");
 
         Output.Fg("<?xml version=\"1.0\" encoding=\"UTF-8\"?>\r\n");
         Output.Fg("<error xmlns=\"http://schemas.microsoft.com/ado/2007/08/dataservices/metadata\">\r\n");
@@ -370,7 +370,7 @@ namespace FacebookConnector
     {
       if (!formatAsEntry)
       {
-        string nextUrl = context.f ().N ("odata:nexturl");
+        string nextUrl = context.f ().GetValue ("odata:nexturl");
 
         if (nextUrl != null)
           Output.Fg("<link rel=\"next\" href=\"").Fg(nextUrl.Replace("&", "&amp;")).Fg ("\" />\r\n");
@@ -408,7 +408,7 @@ namespace FacebookConnector
       if (container != null && container.Length > 0)
         entryBuffer.Fg("<category term=\"Internal" + container + "Schema." + EntityName + "\" scheme=\"http://schemas.microsoft.com/ado/2007/08/dataservices/scheme\" />");
 
-      if (keyName != null && !StringHelper.Df (row.N (keyName)))
+      if (keyName != null && !StringHelper.Df (row.GetValue (keyName)))
         entryBuffer.Fg ("<link rel=\"edit\" title=\"").Fg(EntityName).Fg("\" href=\"").Fg(EntityName).Fg(KeyBuffer.ToString()).Fg ("\"/>");
 
       entryBuffer.Fg("<content type=\"application/xml\">\n").Fg("\t\t<m:properties>\n");
@@ -421,7 +421,7 @@ namespace FacebookConnector
 
         if (this.SelectedProperties.b() <= 0 || this.SelectedProperties.ContainsKey (name))
         {
-          string val = row.N (name);
+          string val = row.GetValue (name);
 
           string edmval = ResolveEdmType (name);
           name = MapPropertyName (name);

@@ -23,8 +23,8 @@ namespace FacebookConnector
 
       base.Initialize(context);
 
-      string co = RequestParams.N ("odata:container");
-      string ti = RequestParams.N ("odata:title");
+      string co = RequestParams.GetValue ("odata:container");
+      string ti = RequestParams.GetValue ("odata:title");
 
       entityType = "Internal" + co + "Schema." + ti;
       entityUri = BaseUri + base.EntityName;
@@ -98,7 +98,7 @@ namespace FacebookConnector
 
           if (edmval.Length > 0)
           {
-            string val = row.N (name);
+            string val = row.GetValue (name);
 
             WriteSeparator();
             name = MapPropertyName (name);
@@ -129,7 +129,7 @@ namespace FacebookConnector
       }
       else
       {
-        string nextUrl = context.f().N ("odata:nexturl");
+        string nextUrl = context.f().GetValue ("odata:nexturl");
 
         if (nextUrl != null)
         {

@@ -47,10 +47,10 @@ namespace FacebookConnector
     { 
       ResultRow row = context.f();
 
-      if (row != null && row.N("odata:title") != null)
+      if (row != null && row.GetValue("odata:title") != null)
       {
-        title = row.N("odata:title");
-        container = row.N("odata:container");
+        title = row.GetValue("odata:title");
+        container = row.GetValue("odata:container");
 
         if (context.aqf.g.J() > 0)
         {
@@ -93,7 +93,7 @@ namespace FacebookConnector
         PropertyDescriptor prop = (PropertyDescriptor)metadata.apo.X(i);
 
         string name = prop.j;
-        string nval = row.N(name);
+        string nval = row.GetValue(name);
         buffer.Fg(", \"" + name + "\":");
 
         if (nval != null)

@@ -25,10 +25,10 @@ namespace FacebookConnector
             bool skip = row == null;
             if (!skip)
             {
-                skip = StringHelper.Df(row.N("odata:link"));
+                skip = StringHelper.Df(row.GetValue("odata:link"));
                 if (!skip)
                 {
-                    serviceUrl = row.N("odata:link");
+                    serviceUrl = row.GetValue("odata:link");
                     index = serviceUrl.LastIndexOf("api.rsc/");
                     skip = index <= -1;
                     if (!skip)
@@ -36,7 +36,7 @@ namespace FacebookConnector
                         serviceUrl = StringOps.Substring(serviceUrl, 0, index) + "api.rsc/";
                     }
                 }
-                appName = row.N("odata:appname");
+                appName = row.GetValue("odata:appname");
             }
             this.builder.Fg("<?xml version=\"1.0\" encoding=\"utf-8\"?>");
             this.builder.Fg("<Model xmlns:xsi=\"http://www.w3.org/2001/XMLSchema-instance\" xmlns:xsd=\"http://www.w3.org/2001/XMLSchema\" Name=\"" + appName + " OData Schema\" xmlns=\"http://schemas.microsoft.com/windows/2007/BusinessDataCatalog\">");
@@ -94,18 +94,18 @@ namespace FacebookConnector
         {
             try
             {
-                bool present = !StringHelper.Df(row.N("odata:cprimaryKey"));
+                bool present = !StringHelper.Df(row.GetValue("odata:cprimaryKey"));
                 if (!present)
                 {
                     throw new DateException("GetSharePointSchema", "The table must have a key column.");
                 }
-                keyColumn = row.N("odata:cprimaryKey");
-                present = !StringHelper.Df(row.N("odata:table"));
+                keyColumn = row.GetValue("odata:cprimaryKey");
+                present = !StringHelper.Df(row.GetValue("odata:table"));
                 if (!present)
                 {
                     throw new DateException("GetSharePointSchema", "The table must have a table name.");
                 }
-                this.tableName = row.N("odata:table").ToLower();
+                this.tableName = row.GetValue("odata:table").ToLower();
                 WriteCreateMethod(row);
                 WriteReadSpecificMethod(row);
                 this.WriteReadAllMethod(row);
@@ -481,7 +481,7 @@ namespace FacebookConnector
                 skip = context.p("") == null;
                 if (!skip)
                 {
-                    context.p("").Bz("Content-Disposition", "attachment; filename=" + fileName);
+                    context.p("").Set("Content-Disposition", "attachment; filename=" + fileName);
                 }
                 content = BytesUtil.Utf8Bytes(this.builder.ToString());
                 skip = context.aqn == null;

@@ -49,7 +49,7 @@ namespace FacebookConnector {
     
     int index;for(index=0;index<booleanColumns.y();index++){
     // Any value other than a case-insensitive "true", null included, becomes "0".
-    string name=(string)booleanColumns.V(index);string value=target.N(name);if(value!=null&&StringOps.EqualsIgnoreCase(value,"true")){target.Bz(name,"1");}else{target.Bz(name,"0");}}records.Add(copy);count++;
+    string name=(string)booleanColumns.V(index);string value=target.GetValue(name);if(value!=null&&StringOps.EqualsIgnoreCase(value,"true")){target.Set(name,"1");}else{target.Set(name,"0");}}records.Add(copy);count++;
     }}internal ColumnList<ColumnInfo> GetRecords(){ColumnList<ColumnInfo> result=records;
     return result;
     }

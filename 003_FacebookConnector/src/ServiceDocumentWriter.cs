@@ -38,8 +38,8 @@ namespace FacebookConnector
 
         if (row != null)
         {
-          row.Bz ("rss:title", "Error code: " + error.k ());
-          row.Bz ("rss:description", "Error : " + error.k ());
+          row.Set ("rss:title", "Error code: " + error.k ());
+          row.Set ("rss:description", "Error : " + error.k ());
         }
 
         this.StartDocument(context);
@@ -56,8 +56,8 @@ namespace FacebookConnector
     { 
       if (context.p("") != null)
       {
-        context.p("").Bz("Content-Type", GetContentType());
-        context.p("").Bz("DataServiceVersion", GetDataServiceVersion() + ";");
+        context.p("").Set("Content-Type", GetContentType());
+        context.p("").Set("DataServiceVersion", GetDataServiceVersion() + ";");
       }
     }
 
@@ -96,7 +96,7 @@ namespace FacebookConnector
         }
 
         if (found)
-          WriteCollection (row.N (prefix + ":" + key));
+          WriteCollection (row.GetValue (prefix + ":" + key));
       }
 
       this.FlushResponse(context);
@@ -184,15 +184,15 @@ namespace FacebookConnector
 
      ResultRow row = context.f();
 
-     string title = row.N ("title");
-     string link = row.N ("rss:link");
+     string title = row.GetValue ("title");
+     string link = row.GetValue ("rss:link");
 
-     if (row != null && row.N ("odata:title") != null)
-       title = row.N ("odata:title");
+     if (row != null && row.GetValue ("odata:title") != null)
+       title = row.GetValue ("odata:title");
 
-     if (row != null && row.N ("odata:link") != null)
+     if (row != null && row.GetValue ("odata:link") != null)
      {
-       link = row.N ("odata:link");
+       link = row.GetValue ("odata:link");
 
        if (link == null)
         link = "";

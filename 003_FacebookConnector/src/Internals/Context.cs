@@ -114,11 +114,9 @@ namespace FacebookConnector
 			return order.ToArray();
 		}
 
-		/// <summary>The value of a name (N); BS the same, null where it is empty and emptyAsNull is set; Br every value; Bz sets one.</summary>
-		public string N(string name) { return GetValue(name); }
+		/// <summary>The value of a name (BS), null where it is empty and emptyAsNull is set; Br every value.</summary>
 		public string BS(string name, bool emptyAsNull) { string v = GetValue(name); return emptyAsNull && v == "" ? null : v; }
 		public ElementList Br(string name, bool unused) { ElementList list = new ElementList(); list.AddRange(ValuesOf(name)); return list; }
-		public void Bz(string name, string value) { Set(name, value); }
 		/// <summary>Every value of another row copied in (BO); with keep, names this row holds keep their values.</summary>
 		public void BO(ResultRow other, bool keep)
 		{
