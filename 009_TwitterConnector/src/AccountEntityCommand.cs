@@ -39,7 +39,7 @@ internal class AccountEntityCommand: TwitterConnectorBase, ICommand, IResumable
       {
       this.ConfigureAuthentication();
       string url = "https://ads-api.twitter.com/6/accounts/";
-      string entityType = Connection.WQ("EntityType");
+      string entityType = Connection.GetInput("EntityType");
       // The "accounts" type is the account list itself. Every other type is a sub-path of a
       // resolved account id.
       if(!StringHelper.EqualsIgnoreCase(entityType,"accounts"))
@@ -50,10 +50,10 @@ internal class AccountEntityCommand: TwitterConnectorBase, ICommand, IResumable
       ItemBag parameters = new ItemBag();
       // Calls ToLower on the value directly, so an unset includedeleted input has to come back as
       // a string and not null.
-      parameters.Add("with_deleted",Connection.WQ("includedeleted").ToLower());
-      if(!StringHelper.IsNullOrEmpty(Connection.WQ("nextpagetoken")))
+      parameters.Add("with_deleted",Connection.GetInput("includedeleted").ToLower());
+      if(!StringHelper.IsNullOrEmpty(Connection.GetInput("nextpagetoken")))
         {
-        parameters.Add("cursor",Connection.WQ("nextpagetoken"));
+        parameters.Add("cursor",Connection.GetInput("nextpagetoken"));
         }
       RequestInfo request = new RequestInfo(input);
       RequestBuilder builder = new RequestBuilder(request);

@@ -82,8 +82,8 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
       {
       this.ConfigureAuthentication();
       string timezone = "";
-      granularity = Connection.WQ("granularity");
-      accountId = Connection.WQ("accountId");
+      granularity = Connection.GetInput("granularity");
+      accountId = Connection.GetInput("accountId");
       string url;
       string entityIds = "";
       string entity = "";
@@ -94,9 +94,9 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
         timezone = this.GetAccountTimezone();
         }
       url = "https://ads-api.twitter.com/6/stats/accounts/" + accountId;
-      metrics = StringHelper.Split(Connection.WQ("metrics"),",");
-      entityIds = Connection.WQ("entityId");
-      entity = Connection.WQ("entity");
+      metrics = StringHelper.Split(Connection.GetInput("metrics"),",");
+      entityIds = Connection.GetInput("entityId");
+      entity = Connection.GetInput("entity");
       // When both entity fields are empty, the statistics are for the account itself. Giving only
       // one of them is rejected.
       if(StringHelper.IsNullOrEmpty(entityIds) && StringHelper.IsNullOrEmpty(entity))
@@ -111,9 +111,9 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
       TextBuilder overflow = new TextBuilder();
       // A paging token of the form "ids|..." replaces the requested ids with the overflow left by
       // the previous page.
-      if(!StringHelper.IsNullOrEmpty(Connection.WQ("rows@next")))
+      if(!StringHelper.IsNullOrEmpty(Connection.GetInput("rows@next")))
         {
-        entityIds = StringHelper.Split(Connection.WQ("rows@next"),"|")[0];
+        entityIds = StringHelper.Split(Connection.GetInput("rows@next"),"|")[0];
         }
       // A list such as ('a','b') is split on commas and each quote pair is stripped. The first 19
       // ids go into this request and the rest carry over as the next page.
@@ -136,7 +136,7 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
       DateTimeValue startTime = StatusSchema(timezone);
       requestParams.Add("granularity", granularity);
       requestParams.Add("metric_groups", GetMetricGroups(entity, startTime));
-      requestParams.Add("placement", Connection.WQ("placement"));
+      requestParams.Add("placement", Connection.GetInput("placement"));
       RequestInfo request = new RequestInfo(input);
       RequestBuilder builder = new RequestBuilder(request);
       string response = ExecuteRequest(builder,request,input,"GET",url,requestParams,null);
@@ -174,8 +174,8 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
     /// </summary>
     public DateTimeValue StatusSchema(string timezone)
       {
-      string start = Connection.WQ("starttime");
-      string end = Connection.WQ("endtime");
+      string start = Connection.GetInput("starttime");
+      string end = Connection.GetInput("endtime");
       DateTimeValue startTime;
       DateTimeValue endTime;
       DateTimeValue result;

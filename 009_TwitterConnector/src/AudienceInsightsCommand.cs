@@ -43,9 +43,9 @@ internal class AudienceInsightsCommand: TwitterConnectorBase, ICommand, IResumab
       {
       this.ConfigureAuthentication();
       string accountId = GetAccountId(Connection);
-      string audienceType = Connection.WQ("audiencetype");
-      string audienceValue = Connection.WQ("audiencevalue");
-      string interactionType = Connection.WQ("interactiontype");
+      string audienceType = Connection.GetInput("audiencetype");
+      string audienceValue = Connection.GetInput("audiencevalue");
+      string interactionType = Connection.GetInput("interactiontype");
       string url = "https://ads-api.twitter.com/6/insights/accounts/" + accountId;
       queryPairs.Add(new string[]{"accountid",accountId});
       queryPairs.Add(new string[]{"audiencetype",audienceType});

@@ -250,10 +250,10 @@ namespace Twitter.Connector
 			while (index < TwitterQueryBase.FilterParameterNames.Length)
 			{
 				string name = TwitterQueryBase.FilterParameterNames[index];
-				bool flag = !StringHelper.IsNullOrEmpty(operationContext.WQ(name));
+				bool flag = !StringHelper.IsNullOrEmpty(operationContext.GetInput(name));
 				if (flag)
 				{
-					executionContext.eP(name, operationContext.WQ(name));
+					executionContext.eP(name, operationContext.GetInput(name));
 				}
 				index++;
 			}

@@ -39,7 +39,7 @@ internal class DestroyDirectMessageCommand: TwitterConnectorBase, ICommand
       this.RequireAttribute("id");
       this.ConfigureAuthentication();
       // The id is trimmed before StringHelper.StripBrackets is applied.
-      string id = StringHelper.StripBrackets(Connection.WQ("id").Trim());
+      string id = StringHelper.StripBrackets(Connection.GetInput("id").Trim());
       string url = "https://api.twitter.com/1.1/direct_messages/events/destroy.json";
       ItemBag parameters = new ItemBag();
       parameters.Add("id",id);

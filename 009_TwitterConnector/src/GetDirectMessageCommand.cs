@@ -38,13 +38,13 @@ internal class GetDirectMessageCommand: TwitterConnectorBase, ICommand
       {
       this.RequireAttribute("id");
       this.ConfigureAuthentication();
-      string id = StringHelper.StripBrackets(Connection.WQ("id").Trim());
+      string id = StringHelper.StripBrackets(Connection.GetInput("id").Trim());
       string url = "https://api.twitter.com/1.1/direct_messages/events/show.json";
       ItemBag parameters = new ItemBag();
       parameters.Add("id",id);
-      if(!StringHelper.IsNullOrEmpty(Connection.WQ("include_entities")))
+      if(!StringHelper.IsNullOrEmpty(Connection.GetInput("include_entities")))
         {
-        parameters.Add("include_entities",Connection.WQ("include_entities"));
+        parameters.Add("include_entities",Connection.GetInput("include_entities"));
         }
       RequestInfo request = new RequestInfo(input);
       RequestBuilder builder = new RequestBuilder(request);

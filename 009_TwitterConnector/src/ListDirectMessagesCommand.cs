@@ -39,26 +39,26 @@ internal class ListDirectMessagesCommand: TwitterConnectorBase, ICommand, IResum
       string url = "https://api.twitter.com/1.1/direct_messages/events/list.json";
       ItemBag parameters = new ItemBag();
       // min_id is sent as since_id on every page, including cursor pages.
-      if(!StringHelper.IsNullOrEmpty(Connection.WQ("min_id")))
+      if(!StringHelper.IsNullOrEmpty(Connection.GetInput("min_id")))
         {
-        parameters.Add("since_id",Connection.WQ("min_id"));
+        parameters.Add("since_id",Connection.GetInput("min_id"));
         }
       // A paging cursor takes priority, and max_id is ignored whenever a nextpagetoken is present.
-      if(!StringHelper.IsNullOrEmpty(Connection.WQ("nextpagetoken")))
+      if(!StringHelper.IsNullOrEmpty(Connection.GetInput("nextpagetoken")))
         {
-        parameters.Add("cursor",Connection.WQ("nextpagetoken"));
+        parameters.Add("cursor",Connection.GetInput("nextpagetoken"));
         }
-      else if(!StringHelper.IsNullOrEmpty(Connection.WQ("max_id")))
+      else if(!StringHelper.IsNullOrEmpty(Connection.GetInput("max_id")))
         {
-        parameters.Add("max_id",Connection.WQ("max_id"));
+        parameters.Add("max_id",Connection.GetInput("max_id"));
         }
-      if(!StringHelper.IsNullOrEmpty(Connection.WQ("include_entities")))
+      if(!StringHelper.IsNullOrEmpty(Connection.GetInput("include_entities")))
         {
-        parameters.Add("include_entities",Connection.WQ("include_entities"));
+        parameters.Add("include_entities",Connection.GetInput("include_entities"));
         }
-      if(!StringHelper.IsNullOrEmpty(Connection.WQ("skip_status")))
+      if(!StringHelper.IsNullOrEmpty(Connection.GetInput("skip_status")))
         {
-        parameters.Add("skip_status",Connection.WQ("skip_status"));
+        parameters.Add("skip_status",Connection.GetInput("skip_status"));
         }
       // The page size is fixed at 50, and no input can override it.
       parameters.Add("count","50");

@@ -31,8 +31,8 @@ namespace Twitter.Connector
             connector.Source("");
             ItemBag parameters = new ItemBag();
             parameters.Add("x_auth_mode", "client_auth");
-            parameters.Add("x_auth_username", context.WQ("user"));
-            parameters.Add("x_auth_password", context.WQ("password"));
+            parameters.Add("x_auth_username", context.GetInput("user"));
+            parameters.Add("x_auth_password", context.GetInput("password"));
             ReadTokens(connector, Post(connector, context, AccessTokenUrl, parameters));
         }
 
@@ -64,8 +64,8 @@ namespace Twitter.Connector
                     f(settings, context, sign);
                     return;
                 }
-                connector.Source(StringHelper.IfEmpty(context.WQ("authkey"), context.WQ("secret_key")));
-                Exchange(connector, context, StringHelper.IfEmpty(context.WQ("verifier"), context.WQ("oauth_verifier")));
+                connector.Source(StringHelper.IfEmpty(context.GetInput("authkey"), context.GetInput("secret_key")));
+                Exchange(connector, context, StringHelper.IfEmpty(context.GetInput("verifier"), context.GetInput("oauth_verifier")));
             }
             finally
             {
@@ -111,7 +111,7 @@ namespace Twitter.Connector
                 Uri callback = new Uri(location);
                 listener.Prefixes.Add(callback.GetLeftPart(UriPartial.Path).TrimEnd('/') + "/");
                 listener.Start();
-                string command = context.WQ("launch_browser_cmd");
+                string command = context.GetInput("launch_browser_cmd");
                 if (StringHelper.IsNullOrEmpty(command))
                     Process.Start(url);
                 else
@@ -133,7 +133,7 @@ namespace Twitter.Connector
         {
             string tokenUrl = connector.ConsumerKey();
             string basic = Convert.ToBase64String(Encoding.UTF8.GetBytes(
-                TwitterConnectorBase.UrlEncode(context.WQ("oauth_client_id")) + ":" + TwitterConnectorBase.UrlEncode(context.WQ("oauth_client_secret"))));
+                TwitterConnectorBase.UrlEncode(context.GetInput("oauth_client_id")) + ":" + TwitterConnectorBase.UrlEncode(context.GetInput("oauth_client_secret"))));
             ExecutionContext2 settings = context.WA();
             StringHelper.CopyValues(context.Wu(), settings, true);
             settings.eP("authorization", "Basic " + basic);

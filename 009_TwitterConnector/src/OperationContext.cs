@@ -83,7 +83,6 @@ namespace Twitter.Connector
     internal interface IOperationContext
     {
         /// <summary>The first input value under name, or "".</summary>
-        string WQ(string name);
         string GetInput(string name);
         string Get(string name);
         string Get(string name, int index);
@@ -207,7 +206,6 @@ namespace Twitter.Connector
             return rows.ToArray();
         }
 
-        public string WQ(string name) { return input.LL(name); }
         public string GetInput(string name) { return input.LL(name); }
         public string Get(string name) { return input.LL(name); }
         public string Get(string name, int index) { return input.eD(name, index) ?? ""; }

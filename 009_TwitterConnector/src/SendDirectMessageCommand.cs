@@ -41,19 +41,19 @@ internal class SendDirectMessageCommand: TwitterConnectorBase, ICommand
       this.ConfigureAuthentication();
       string url = "https://api.twitter.com/1.1/direct_messages/events/new.json";
       ItemBag parameters = new ItemBag();
-      if(StringHelper.IsNullOrEmpty(Connection.WQ("recipient_id")))
+      if(StringHelper.IsNullOrEmpty(Connection.GetInput("recipient_id")))
         {
         throw ErrorMessages.CreateException("Direct Message Send","Either a recipient_id or recipient_screen_name must be specified when sending a direct message.", new object[0]);
         }
-      else if(!StringHelper.IsNullOrEmpty(Connection.WQ("recipient_id")))
+      else if(!StringHelper.IsNullOrEmpty(Connection.GetInput("recipient_id")))
         {
-        parameters.Add("user_id",Connection.WQ("recipient_id"));
+        parameters.Add("user_id",Connection.GetInput("recipient_id"));
         }
-      parameters.Add("text",Connection.WQ("text"));
+      parameters.Add("text",Connection.GetInput("text"));
       string mediaId = "";
       // A file path is uploaded first and its returned id is used. MediaId is read only when no
       // file path is given.
-      if(!StringHelper.IsNullOrEmpty(Connection.WQ("MediaFilePath")))
+      if(!StringHelper.IsNullOrEmpty(Connection.GetInput("MediaFilePath")))
         {
         ExecutionContext2[] uploads = Connection.Ie(new MediaUploadEndpoint(),Connection.Wu(),null);
         if(!StringHelper.IsNullOrEmpty(uploads[0].LL("MediaId")))
@@ -61,9 +61,9 @@ internal class SendDirectMessageCommand: TwitterConnectorBase, ICommand
           mediaId = uploads[0].LL("MediaId");
           }
         }
-      else if(!StringHelper.IsNullOrEmpty(Connection.WQ("MediaId")))
+      else if(!StringHelper.IsNullOrEmpty(Connection.GetInput("MediaId")))
         {
-        mediaId = Connection.WQ("MediaId");
+        mediaId = Connection.GetInput("MediaId");
         }
       if(!StringHelper.IsNullOrEmpty(mediaId))
         {

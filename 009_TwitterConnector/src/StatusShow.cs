@@ -26,14 +26,14 @@ namespace Twitter.Connector {
                 //Get Authorization
                 this.ConfigureAuthentication();
         //Get StatusId Value
-        String statusId = this.Connection.WQ("id");
+        String statusId = this.Connection.GetInput("id");
 
         // The id is appended to the URL path as given, so it is not sent again as a parameter.
         string url = "https://api.twitter.com/1.1/statuses/show/" + statusId + ".json";
 
         ItemBag headers = new ItemBag();
-        string trimuser = this.Connection.WQ("trim_user");
-        string includeentities = this.Connection.WQ("include_entities");
+        string trimuser = this.Connection.GetInput("trim_user");
+        string includeentities = this.Connection.GetInput("include_entities");
         // Only the literal "true" adds the flag; any other value leaves it out and the service
         // default applies.
         if (trimuser.Equals("true")) {

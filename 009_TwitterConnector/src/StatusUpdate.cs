@@ -25,16 +25,16 @@ namespace Twitter.Connector {
                 //Get Authorization
                 this.ConfigureAuthentication();
                 ItemBag headers = new ItemBag();
-                headers.Add("status", this.Connection.WQ("text"));
-                string trimuser = this.Connection.WQ("trim_user");
-                // Equals is called on the value directly, so this relies on WQ returning non-null
+                headers.Add("status", this.Connection.GetInput("text"));
+                string trimuser = this.Connection.GetInput("trim_user");
+                // Equals is called on the value directly, so this relies on GetInput returning non-null
                 // for an unset input.
                 if (trimuser.Equals("true"))
                 {
                         headers.Add("trim_user", trimuser);
                 }
 
-                string includeentities = this.Connection.WQ("in_reply_to_status_id");
+                string includeentities = this.Connection.GetInput("in_reply_to_status_id");
                 // Optional inputs are added only when non-empty, so blank values never reach the
                 // request.
                 if (!(includeentities == null || includeentities.Equals("")))
@@ -42,25 +42,25 @@ namespace Twitter.Connector {
                         headers.Add("in_reply_to_status_id", includeentities);
                 }
 
-                string latitiude = this.Connection.WQ("lat");
+                string latitiude = this.Connection.GetInput("lat");
                 if (!(latitiude == null || latitiude.Equals("")))
                 {
                         headers.Add("lat", latitiude);
                 }
 
-                string longitude = this.Connection.WQ("long");
+                string longitude = this.Connection.GetInput("long");
                 if (!(longitude == null || longitude.Equals("")))
                 {
                         headers.Add("long", longitude);
                 }
 
-                string placeid = this.Connection.WQ("place_id");
+                string placeid = this.Connection.GetInput("place_id");
                 if (!(placeid == null || placeid.Equals("")))
                 {
                         headers.Add("place_id", placeid);
                 }
 
-                string displaycoordinates = this.Connection.WQ("display_coordinates");
+                string displaycoordinates = this.Connection.GetInput("display_coordinates");
                 // Only the literal "true" is sent; "false" is never sent explicitly.
                 if (displaycoordinates.Equals("true"))
                 {

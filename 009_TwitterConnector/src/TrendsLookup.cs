@@ -47,15 +47,15 @@ namespace Twitter.Connector {
                 RequestBuilder currentParser = new RequestBuilder(jsonFactory);
 
                 // A caller woeid skips the closest-location lookup and saves a request.
-                if (StringHelper.IsNullOrEmpty(this.Connection.WQ("woeid"))) {//short circut if woeid exists
-                  if (!StringHelper.IsNullOrEmpty(this.Connection.WQ("latitude"))) {
-                    headers.Add("lat", this.Connection.WQ("latitude"));
+                if (StringHelper.IsNullOrEmpty(this.Connection.GetInput("woeid"))) {//short circut if woeid exists
+                  if (!StringHelper.IsNullOrEmpty(this.Connection.GetInput("latitude"))) {
+                    headers.Add("lat", this.Connection.GetInput("latitude"));
                       // Kept so each trend row can echo the location that was searched.
-                      this.latitude = this.Connection.WQ("latitude");
+                      this.latitude = this.Connection.GetInput("latitude");
                   }
-                  if (!StringHelper.IsNullOrEmpty(this.Connection.WQ("longitude"))) {
-                    headers.Add("long", this.Connection.WQ("longitude"));
-                      this.longitude = this.Connection.WQ("longitude");
+                  if (!StringHelper.IsNullOrEmpty(this.Connection.GetInput("longitude"))) {
+                    headers.Add("long", this.Connection.GetInput("longitude"));
+                      this.longitude = this.Connection.GetInput("longitude");
                   }
                   // Must be set before the lookup query so its rows fill the woeid fields and are
                   // not emitted as trends.
@@ -67,7 +67,7 @@ namespace Twitter.Connector {
                 }else
                 {
                     // With a caller woeid, country and countryCode stay empty in the output.
-                    this.woeid = this.Connection.WQ("woeid");
+                    this.woeid = this.Connection.GetInput("woeid");
                 }
                 //else use woeid as provided:Twitter will return an error if
                 //there is no 'Where On Earth' woeid anyway: Thus no Error catching

@@ -31,21 +31,21 @@ internal class TwitterAuthCommand : ICommand
     /// </summary>
     public void Execute(IOperationContext context) {
         TwitterConnector connector = new TwitterConnector(context);
-        if (!StringHelper.IsNullOrEmpty(context.WQ("oauth_client_id")) && !StringHelper.IsNullOrEmpty(context.WQ("oauth_client_secret")))
+        if (!StringHelper.IsNullOrEmpty(context.GetInput("oauth_client_id")) && !StringHelper.IsNullOrEmpty(context.GetInput("oauth_client_secret")))
         {
             // An empty authmode defaults to Web. The check is case-insensitive because of ToUpper.
-            String strVal = StringHelper.IfEmpty(context.WQ("authmode"), "Web").ToUpper();
+            String strVal = StringHelper.IfEmpty(context.GetInput("authmode"), "Web").ToUpper();
             if (strVal.Equals("APP") || strVal.Equals("WEB"))
             {
                 connector.SuccessMessage("Twitter Authorization Successful!");
                 connector.FailureMessage("Twitter Authorization Failed!");
-                if (!StringHelper.ParseBoolean(context.WQ("use_app_only_authentication"), false))
+                if (!StringHelper.ParseBoolean(context.GetInput("use_app_only_authentication"), false))
                 {
                     if (strVal.Equals("APP"))
                     {
-                        if (!StringHelper.IsNullOrEmpty(context.WQ("callbackurl")))
+                        if (!StringHelper.IsNullOrEmpty(context.GetInput("callbackurl")))
                         {
-                            connector.Location(context.WQ("callbackurl"));
+                            connector.Location(context.GetInput("callbackurl"));
                         }
                         else
                         {
@@ -74,17 +74,17 @@ internal class TwitterAuthCommand : ICommand
                     }
                     else
                     {
-                        if (StringHelper.IsNullOrEmpty(context.WQ("authtoken")))
+                        if (StringHelper.IsNullOrEmpty(context.GetInput("authtoken")))
                         {
                             // Web mode without a token requires user and password.
-                            if (StringHelper.IsNullOrEmpty(context.WQ("user")) && StringHelper.IsNullOrEmpty(context.WQ("password")))
+                            if (StringHelper.IsNullOrEmpty(context.GetInput("user")) && StringHelper.IsNullOrEmpty(context.GetInput("password")))
                             {
                                 throw ErrorMessages.CreateException("Auth", "Either user/password or oauth access token/secret must be specified.", new Object[0]);
                             }
 
                         }
 
-                        connector.Callback(context.WQ("authtoken"));
+                        connector.Callback(context.GetInput("authtoken"));
                         OAuthFlow.q((OAuthSettings)connector, context, true, 0);
                     }
                 }

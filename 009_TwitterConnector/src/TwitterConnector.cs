@@ -129,10 +129,10 @@ namespace Twitter.Connector
         public TwitterConnector(IOperationContext context)
         {
             this.context = context;
-            ConsumerKey(context.WQ("oauth_client_id"));
-            ConsumerSecret(context.WQ("oauth_client_secret"));
-            Callback(context.WQ("token"));
-            Source(context.WQ("secret_key"));
+            ConsumerKey(context.GetInput("oauth_client_id"));
+            ConsumerSecret(context.GetInput("oauth_client_secret"));
+            Callback(context.GetInput("token"));
+            Source(context.GetInput("secret_key"));
         }
 
         public IOperationContext Context()

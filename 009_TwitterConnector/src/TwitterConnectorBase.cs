@@ -190,16 +190,16 @@ namespace Twitter.Connector
 		/// object.
 		/// </summary>
 		protected internal void ConfigureAuthentication() {
-			string token = Connection.WQ("token");
-			string secretKey = Connection.WQ("secret_key");
-			String user = Connection.WQ("user");
-			String password = Connection.WQ("password");
+			string token = Connection.GetInput("token");
+			string secretKey = Connection.GetInput("secret_key");
+			String user = Connection.GetInput("user");
+			String password = Connection.GetInput("password");
 			bool appOnly = false;
 			// An empty use_app_only_authentication setting leaves appOnly false; only a non-empty
 			// value is parsed, with false as the fallback.
-			bool check = StringHelper.IsNullOrEmpty(Connection.WQ("use_app_only_authentication"));
+			bool check = StringHelper.IsNullOrEmpty(Connection.GetInput("use_app_only_authentication"));
 			if(!check) {
-				appOnly = StringHelper.ParseBoolean(Connection.WQ("use_app_only_authentication"), false);
+				appOnly = StringHelper.ParseBoolean(Connection.GetInput("use_app_only_authentication"), false);
 			}
 			
 			Requester = new TwitterConnector(Connection);
@@ -228,7 +228,7 @@ namespace Twitter.Connector
 		/// the message.
 		/// </summary>
 		protected internal void RequireAttribute(string name) {
-			bool missing = StringHelper.IsNullOrEmpty(Connection.WQ(name));
+			bool missing = StringHelper.IsNullOrEmpty(Connection.GetInput(name));
 			if (missing) {
 				string area = "Core";
 				string message = "The '{0}' attribute must be specified.";
@@ -264,7 +264,7 @@ namespace Twitter.Connector
 		/// </summary>
 		protected internal void RunPagedQuery(string response, string path, string source, IResumable resumable) {
 			ItemBag paging = new ItemBag();
-			bool notPremium = !StringHelper.EqualsIgnoreCase(Connection.WQ("ispremiumtwitter"), "true");
+			bool notPremium = !StringHelper.EqualsIgnoreCase(Connection.GetInput("ispremiumtwitter"), "true");
 			if (!notPremium) {
 				paging.Add("/json/next", "next");
 			} else {
@@ -299,10 +299,10 @@ namespace Twitter.Connector
 			reader.C(source);
 			reader.w(aggregates);
 			reader.h(elementMap);
-			bool flag = StringHelper.IsNullOrEmpty(Connection.WQ("aggregateformat"));
+			bool flag = StringHelper.IsNullOrEmpty(Connection.GetInput("aggregateformat"));
 			
 			if (!flag) {
-				reader.d(Connection.WQ("aggregateformat"));
+				reader.d(Connection.GetInput("aggregateformat"));
 			}
 
 			reader.r(JsonReader.K);
@@ -342,9 +342,9 @@ namespace Twitter.Connector
 		protected internal string GetAccountId(IOperationContext context) {
 			string accountId;
 			
-			bool missing = StringHelper.IsNullOrEmpty(context.WQ("accountId"));
+			bool missing = StringHelper.IsNullOrEmpty(context.GetInput("accountId"));
 			if (!missing) {
-				accountId = context.WQ("accountId");
+				accountId = context.GetInput("accountId");
 			} else {
 				IStateStore store = ((ConnectionInfo)context.LR("connection")).oo();
 

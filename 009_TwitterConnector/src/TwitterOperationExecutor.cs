@@ -36,7 +36,7 @@ namespace Twitter.Connector{
       string operationName;
       EvdeFen.Sql.SqlStatement statement;
       EvdeFen.Sql.SqlTable table;
-      operationName = context.WQ("operationname");
+      operationName = context.GetInput("operationname");
       // These two operations are how tokens are obtained, so they must run before any token
       // exists.
       if (!(operationName.Equals("twitterAuth") || operationName.Equals("twitterGetUserAuthorizationURL"))){
@@ -48,14 +48,14 @@ namespace Twitter.Connector{
       }
       // Only checked when DevEnvironment is set; an empty SearchTerms then fails before any
       // request is sent.
-      if (!StringHelper.IsNullOrEmpty(base.Context.WQ("DevEnvironment"))) {
-        if (StringHelper.IsNullOrEmpty(base.Context.WQ("SearchTerms"))) {
+      if (!StringHelper.IsNullOrEmpty(base.Context.GetInput("DevEnvironment"))) {
+        if (StringHelper.IsNullOrEmpty(base.Context.GetInput("SearchTerms"))) {
           throw ErrorMessages.CreateException("500", "SearchTerms must be specified.", new object[0]);
         }
       }
       base.SourceRecord = base.Context.WA();
       // A '*' in pseudocolumns asks for every input to be copied onto the source record.
-      if (!StringHelper.IsNullOrEmpty(context.WQ("pseudocolumns")) && context.WQ("pseudocolumns").IndexOf('*') != -1) {
+      if (!StringHelper.IsNullOrEmpty(context.GetInput("pseudocolumns")) && context.GetInput("pseudocolumns").IndexOf('*') != -1) {
         ConnectionHelper.CopyDefaultSettings(base.SourceRecord, base.Context);
       }
       if (Query.IsStoredProcedure()) {
@@ -179,19 +179,19 @@ namespace Twitter.Connector{
           return result;
         } else if (operationName.Equals("twitterStatusHomeTimeline")) {
           isHomeTimeline = true;
-          if (!StringHelper.IsNullOrEmpty(context.WQ("id"))) { // return one status
+          if (!StringHelper.IsNullOrEmpty(context.GetInput("id"))) { // return one status
             this.OperationName = "twitterStatusShow";
-          } else if (!StringHelper.IsNullOrEmpty(context.WQ("user_id")) || !StringHelper.IsNullOrEmpty(context.WQ("screen_name"))) {
+          } else if (!StringHelper.IsNullOrEmpty(context.GetInput("user_id")) || !StringHelper.IsNullOrEmpty(context.GetInput("screen_name"))) {
             this.OperationName = "twitterStatusUserTimeline";
-          } else if (!StringHelper.IsNullOrEmpty(context.WQ("from_user_screen_name"))) {
-            this.Request.eP("screen_name", context.WQ("from_user_screen_name"));
+          } else if (!StringHelper.IsNullOrEmpty(context.GetInput("from_user_screen_name"))) {
+            this.Request.eP("screen_name", context.GetInput("from_user_screen_name"));
             this.OperationName = "twitterStatusUserTimeline";
-          } else if (!StringHelper.IsNullOrEmpty(context.WQ("from_user_id"))) {
-            this.Request.eP("user_id", context.WQ("from_user_id"));
+          } else if (!StringHelper.IsNullOrEmpty(context.GetInput("from_user_id"))) {
+            this.Request.eP("user_id", context.GetInput("from_user_id"));
             this.OperationName = "twitterStatusUserTimeline";
-          } else if (!StringHelper.IsNullOrEmpty(context.WQ("list_id")) || !StringHelper.IsNullOrEmpty(context.WQ("slug")) && (!StringHelper.IsNullOrEmpty(context.WQ("owner_user_id")) || !StringHelper.IsNullOrEmpty(context.WQ("owner_screen_name")))) {
+          } else if (!StringHelper.IsNullOrEmpty(context.GetInput("list_id")) || !StringHelper.IsNullOrEmpty(context.GetInput("slug")) && (!StringHelper.IsNullOrEmpty(context.GetInput("owner_user_id")) || !StringHelper.IsNullOrEmpty(context.GetInput("owner_screen_name")))) {
             this.OperationName = "twitterListStatuses";
-          } else if (!StringHelper.IsNullOrEmpty(context.WQ("searchterms"))) {
+          } else if (!StringHelper.IsNullOrEmpty(context.GetInput("searchterms"))) {
             this.OperationName = "twitterSearch";
           } else if (!StringHelper.IsNullOrEmpty(ConnectionHelper.GetSearchTerms(Connection))) {
             this.Request.eP("searchterms", ConnectionHelper.GetSearchTerms(Connection));
@@ -201,29 +201,29 @@ namespace Twitter.Connector{
           }
 
         } else if (operationName.Equals("twitterStatusUpdate")) {
-          if (!StringHelper.IsNullOrEmpty(context.WQ("id"))) {
+          if (!StringHelper.IsNullOrEmpty(context.GetInput("id"))) {
             this.OperationName = "twitterStatusRetweet";
-          } else if (!StringHelper.IsNullOrEmpty(context.WQ("retweetid"))) {
-            this.Request.eP("id", context.WQ("retweetid"));
+          } else if (!StringHelper.IsNullOrEmpty(context.GetInput("retweetid"))) {
+            this.Request.eP("id", context.GetInput("retweetid"));
             this.OperationName = "twitterStatusRetweet";
           }
         } else if (operationName.Equals("twitterDirectMessageSent") || operationName.Equals("twitterDirectMessageList")) {
-          if (!StringHelper.IsNullOrEmpty(context.WQ("id"))) {
+          if (!StringHelper.IsNullOrEmpty(context.GetInput("id"))) {
             this.OperationName = "twitterDirectMessageGet";
           }
         } else if (operationName.Equals("twitterStatusRetweetsOfMe")) {
-          if (!StringHelper.IsNullOrEmpty(context.WQ("id"))) {
+          if (!StringHelper.IsNullOrEmpty(context.GetInput("id"))) {
             this.OperationName = "twitterStatusRetweetsId";
           }
 
         } else if (operationName.Equals("twitterUserLookup")) {
           // With no user, id or search given, a fixed screen name is looked up so the query still
           // returns a row.
-          if (StringHelper.IsNullOrEmpty(context.WQ("user_id")) && StringHelper.IsNullOrEmpty(context.WQ("screen_name")) && StringHelper.IsNullOrEmpty(context.WQ("id")) && StringHelper.IsNullOrEmpty(context.WQ("searchterms"))) {
+          if (StringHelper.IsNullOrEmpty(context.GetInput("user_id")) && StringHelper.IsNullOrEmpty(context.GetInput("screen_name")) && StringHelper.IsNullOrEmpty(context.GetInput("id")) && StringHelper.IsNullOrEmpty(context.GetInput("searchterms"))) {
             this.Request.eP("screen_name", "twitter");
-          } else if (!StringHelper.IsNullOrEmpty(context.WQ("id"))) {
-            this.Request.eP("user_id", context.WQ("id"));
-          } else if (!StringHelper.IsNullOrEmpty(context.WQ("searchterms"))) {
+          } else if (!StringHelper.IsNullOrEmpty(context.GetInput("id"))) {
+            this.Request.eP("user_id", context.GetInput("id"));
+          } else if (!StringHelper.IsNullOrEmpty(context.GetInput("searchterms"))) {
             OperationName = "twitterUserSearch";
           } else if (!StringHelper.IsNullOrEmpty(ConnectionHelper.GetSearchTerms(Connection))) {
             this.Request.eP("searchterms", ConnectionHelper.GetSearchTerms(Connection));
@@ -231,30 +231,30 @@ namespace Twitter.Connector{
           }
 
         } else if (operationName.Equals("twitterListAll")){
-            if (!StringHelper.IsNullOrEmpty(context.WQ("id")) || !StringHelper.IsNullOrEmpty(context.WQ("slug")) && (!StringHelper.IsNullOrEmpty(context.WQ("owner_user_id")) || !StringHelper.IsNullOrEmpty(context.WQ("owner_screen_name")))) {
+            if (!StringHelper.IsNullOrEmpty(context.GetInput("id")) || !StringHelper.IsNullOrEmpty(context.GetInput("slug")) && (!StringHelper.IsNullOrEmpty(context.GetInput("owner_user_id")) || !StringHelper.IsNullOrEmpty(context.GetInput("owner_screen_name")))) {
               this.OperationName = "twitterListShow";
-            } else if (!StringHelper.IsNullOrEmpty(context.WQ("member_id")) || !StringHelper.IsNullOrEmpty(context.WQ("member_screen_name"))) {
+            } else if (!StringHelper.IsNullOrEmpty(context.GetInput("member_id")) || !StringHelper.IsNullOrEmpty(context.GetInput("member_screen_name"))) {
               this.OperationName = "twitterListMemberships";
-            } else if ((StringHelper.IsNullOrEmpty(context.WQ("subscriber_id")) && StringHelper.IsNullOrEmpty(context.WQ("subscriber_screen_name"))) && (StringHelper.IsNullOrEmpty(accessToken) || StringHelper.IsNullOrEmpty(accessTokenSecret))) {
+            } else if ((StringHelper.IsNullOrEmpty(context.GetInput("subscriber_id")) && StringHelper.IsNullOrEmpty(context.GetInput("subscriber_screen_name"))) && (StringHelper.IsNullOrEmpty(accessToken) || StringHelper.IsNullOrEmpty(accessTokenSecret))) {
               throw ErrorMessages.CreateException("Operation", "You must specify the Subscriber, Member, Owner, or ListId fields to retrieve Lists with application-only authentication.", new object[0]);
             }
 
         } else if (operationName.Equals("twitterUserFollowers") || operationName.Equals("twitterUserFollowing") || operationName.Equals("twitterUserFollow")) {
-          if (!StringHelper.IsNullOrEmpty(context.WQ("Following_User_Id"))) {
-            this.Request.eP("user_id", context.WQ("Following_User_Id"));
-          } else if (!StringHelper.IsNullOrEmpty(context.WQ("Followers_Of_User_Id"))) {
-            this.Request.eP("user_id", context.WQ("Followers_Of_User_Id"));
-          } else if (!StringHelper.IsNullOrEmpty(context.WQ("Following_Screen_Name"))) {
-            this.Request.eP("screen_name", context.WQ("Following_Screen_Name"));
-          } else if (!StringHelper.IsNullOrEmpty(context.WQ("Followers_Of_Screen_Name"))) {
-            this.Request.eP("screen_name", context.WQ("Followers_Of_Screen_Name"));
+          if (!StringHelper.IsNullOrEmpty(context.GetInput("Following_User_Id"))) {
+            this.Request.eP("user_id", context.GetInput("Following_User_Id"));
+          } else if (!StringHelper.IsNullOrEmpty(context.GetInput("Followers_Of_User_Id"))) {
+            this.Request.eP("user_id", context.GetInput("Followers_Of_User_Id"));
+          } else if (!StringHelper.IsNullOrEmpty(context.GetInput("Following_Screen_Name"))) {
+            this.Request.eP("screen_name", context.GetInput("Following_Screen_Name"));
+          } else if (!StringHelper.IsNullOrEmpty(context.GetInput("Followers_Of_Screen_Name"))) {
+            this.Request.eP("screen_name", context.GetInput("Followers_Of_Screen_Name"));
           } else if (StringHelper.IsNullOrEmpty(accessToken) || StringHelper.IsNullOrEmpty(accessTokenSecret)) {
             throw ErrorMessages.CreateException("Operation", "Either a screen name or user Id must be specified to call this operation with app-only authentication.", new object[0]);
           }
 
         } else if (operationName.Equals("twitterUserUnfollow")) {
-          if(!StringHelper.IsNullOrEmpty(context.WQ("id"))) {
-            this.Request.eP("user_id", context.WQ("id"));
+          if(!StringHelper.IsNullOrEmpty(context.GetInput("id"))) {
+            this.Request.eP("user_id", context.GetInput("id"));
           }
         }
       
@@ -266,11 +266,11 @@ namespace Twitter.Connector{
         }
 
         if (operationName.Equals("twitterFavoritesGet")) {
-          if (!StringHelper.IsNullOrEmpty(context.WQ("id"))) {
+          if (!StringHelper.IsNullOrEmpty(context.GetInput("id"))) {
             // Changes only the returned name, not OperationName as the branches above do.
             operationName = "twitterStatusShow";
           }
-        } else if((operationName.Equals("twitterListMembers") || operationName.Equals("twitterListSubscribers")) && StringHelper.IsNullOrEmpty(context.WQ("list_id"))){
+        } else if((operationName.Equals("twitterListMembers") || operationName.Equals("twitterListSubscribers")) && StringHelper.IsNullOrEmpty(context.GetInput("list_id"))){
             // List members and subscribers need a list; a fixed list id is used when none is
             // given.
             this.Request.eP("list_id", "2031945");
@@ -345,7 +345,7 @@ namespace Twitter.Connector{
           bool isPseudoColumn = StringHelper.ParseBoolean(this.columns[index].GetExtraInfo("IsPseudoColumn"), false);
           // Pseudo columns are inputs, not outputs, and columns are left unmapped entirely when
           // DevEnvironment is set.
-          if (!isPseudoColumn && StringHelper.IsNullOrEmpty(this.Context.WQ("DevEnvironment"))) {
+          if (!isPseudoColumn && StringHelper.IsNullOrEmpty(this.Context.GetInput("DevEnvironment"))) {
             columnMap.Add(outputName.ToLower(), this.columns[index]);
           }
           if (!StringHelper.IsNullOrEmpty(this.columns[index].GetExtraInfo("other:reflectvalue")) && StringHelper.ParseBoolean(this.columns[index].GetExtraInfo("other:reflectvalue"), false)) {

@@ -57,39 +57,39 @@ namespace Twitter.Connector {
         ConnectionHelper.ApplyConnectionSettings(context, this.Request);
         SqlOptions.SetEnhancedSqlSupport(StringHelper.ParseBoolean(this.Request.LL("SupportEnhancedSQL"), true));
 
-        if (!StringHelper.IsNullOrEmpty(context.WQ("include_entities"))) {
+        if (!StringHelper.IsNullOrEmpty(context.GetInput("include_entities"))) {
           // Only "true", "t" or "1" (any case) turn entities on. Any other value sends nothing, so
           // the service default applies.
-          var includeEntities = context.WQ("include_entities").ToLower();
+          var includeEntities = context.GetInput("include_entities").ToLower();
           if (includeEntities.Equals("true") || includeEntities.Equals("t") || includeEntities.Equals("1")) {
             this.Request.eP("include_entities", "true");
           }
         }
-				if (!StringHelper.IsNullOrEmpty(context.WQ("include_retweets"))) {
-					this.Request.eP("include_retweets", StringHelper.FromBool(StringHelper.ParseBoolean(context.WQ("include_retweets"), true)).ToLower());
+				if (!StringHelper.IsNullOrEmpty(context.GetInput("include_retweets"))) {
+					this.Request.eP("include_retweets", StringHelper.FromBool(StringHelper.ParseBoolean(context.GetInput("include_retweets"), true)).ToLower());
 				}
 
-				if (!StringHelper.IsNullOrEmpty(context.WQ("limit"))) {
+				if (!StringHelper.IsNullOrEmpty(context.GetInput("limit"))) {
           // A non-numeric limit makes Int32.Parse throw here.
-          this.RowLimit = Int32.Parse(context.WQ("limit"));
+          this.RowLimit = Int32.Parse(context.GetInput("limit"));
         } else {
           this.RowLimit = 0;
         }
 
-        this.OperationName = context.WQ("operationname");
+        this.OperationName = context.GetInput("operationname");
 
-        if (!StringHelper.IsNullOrEmpty(this.Context.WQ("nextpagetoken"))) {
-          this.Request.eP("nextpagetoken", this.Context.WQ("nextpagetoken"));
+        if (!StringHelper.IsNullOrEmpty(this.Context.GetInput("nextpagetoken"))) {
+          this.Request.eP("nextpagetoken", this.Context.GetInput("nextpagetoken"));
         }
 
         // rows@next holds "token|count", for example "12345|3". The token resumes paging as max_id
         // and the count is the number of rows already returned. A value without "|" throws an
         // index error.
-        if (!StringHelper.IsNullOrEmpty(this.Context.WQ("rows@next"))) {
-          this.Request.eP("nextpagetoken", StringHelper.Split(this.Context.WQ("rows@next"), "|")[0]);
-          this.Request.eP("resultsreturned", StringHelper.Split(this.Context.WQ("rows@next"), "|")[1]);
+        if (!StringHelper.IsNullOrEmpty(this.Context.GetInput("rows@next"))) {
+          this.Request.eP("nextpagetoken", StringHelper.Split(this.Context.GetInput("rows@next"), "|")[0]);
+          this.Request.eP("resultsreturned", StringHelper.Split(this.Context.GetInput("rows@next"), "|")[1]);
           this.Request.eP("paramnames#", "max_id");
-          this.Request.eP("paramvalues#", StringHelper.Split(this.Context.WQ("rows@next"), "|")[0]);
+          this.Request.eP("paramvalues#", StringHelper.Split(this.Context.GetInput("rows@next"), "|")[0]);
         } else {
           this.Request.eP("resultsreturned", "0");
         }
@@ -175,10 +175,10 @@ namespace Twitter.Connector {
     /// </summary>
     public void FetchPages(ItemBag columns, StringCollection<string> names) {
       int chunks = 0;
-      if (!StringHelper.IsNullOrEmpty(this.Context.WQ("rows@next"))) {
+      if (!StringHelper.IsNullOrEmpty(this.Context.GetInput("rows@next"))) {
         // Count of rows returned by earlier pages, taken from the second part of rows@next. It
         // must be numeric.
-        chunks = Int32.Parse(StringHelper.Split(this.Context.WQ("rows@next"), "|")[1]);
+        chunks = Int32.Parse(StringHelper.Split(this.Context.GetInput("rows@next"), "|")[1]);
       }
 
       var resultsLeft = true;
@@ -217,7 +217,7 @@ namespace Twitter.Connector {
         }
 
         for (int index = 0; index < names.Count(); index++) {
-          this.Context.yL(names.Get(index), this.Context.WQ(names.Get(index)));
+          this.Context.yL(names.Get(index), this.Context.GetInput(names.Get(index)));
         }
 
         for (int index = 0; index < recordKeys.Length; index++) {

@@ -22,8 +22,8 @@ namespace Twitter.Connector {
                 //Get Authorization
                 this.ConfigureAuthentication();
                 string url = "https://api.twitter.com/1.1/statuses/user_timeline.json";
-                string userid = this.Connection.WQ("user_id");
-                string screenname = this.Connection.WQ("screen_name");
+                string userid = this.Connection.GetInput("user_id");
+                string screenname = this.Connection.GetInput("screen_name");
                 ItemBag headers = new ItemBag();
 
                 // At least one of user_id or screen_name is required; both may be sent together.
@@ -39,33 +39,33 @@ namespace Twitter.Connector {
                 {
                         headers.Add("screen_name", screenname);
                 }
-                if (!StringHelper.IsNullOrEmpty(this.Connection.WQ("min_id")))
+                if (!StringHelper.IsNullOrEmpty(this.Connection.GetInput("min_id")))
                 {
                         // min_id is passed through unchanged as since_id, which the service treats
                         // as exclusive.
-                        headers.Add("since_id", this.Connection.WQ("min_id"));//Not since, but we're using the paging variable that will break if we off by 1
+                        headers.Add("since_id", this.Connection.GetInput("min_id"));//Not since, but we're using the paging variable that will break if we off by 1
                 }
                 // A page token takes precedence over a caller max_id, so later pages keep moving
                 // backward.
-                if (!StringHelper.IsNullOrEmpty(this.Connection.WQ("nextpagetoken")))
+                if (!StringHelper.IsNullOrEmpty(this.Connection.GetInput("nextpagetoken")))
                 {
-                        headers.Add("max_id", this.Connection.WQ("nextpagetoken"));
+                        headers.Add("max_id", this.Connection.GetInput("nextpagetoken"));
                 }
-                else if (!StringHelper.IsNullOrEmpty(this.Connection.WQ("max_id")))
+                else if (!StringHelper.IsNullOrEmpty(this.Connection.GetInput("max_id")))
                 {
-                        headers.Add("max_id", this.Connection.WQ("max_id"));
+                        headers.Add("max_id", this.Connection.GetInput("max_id"));
                 }
 
-                if (this.Connection.WQ("trim_user").Equals("true"))
+                if (this.Connection.GetInput("trim_user").Equals("true"))
                 {
-                        headers.Add("trim_user", this.Connection.WQ("trim_user"));
+                        headers.Add("trim_user", this.Connection.GetInput("trim_user"));
                 }
 
                 // include_rts is sent only when include_retweets is not true, with true as the
                 // default when unset.
-                if (!StringHelper.ParseBoolean(this.Connection.WQ("include_retweets"), true))
+                if (!StringHelper.ParseBoolean(this.Connection.GetInput("include_retweets"), true))
                 {
-                        headers.Add("include_rts", this.Connection.WQ("include_retweets"));
+                        headers.Add("include_rts", this.Connection.GetInput("include_retweets"));
                 }
 
                 headers.Add("tweet_mode", "extended");
