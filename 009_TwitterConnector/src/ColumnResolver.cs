@@ -119,7 +119,7 @@ namespace Twitter.Connector
             {
                 string value = connection.GetConnectionProperty(s[0]);
                 if (!StringHelper.IsNullOrEmpty(value) && StringHelper.IsNullOrEmpty(request.LL(s[1])))
-                    request.eP(s[1], value);
+                    request.SetValue(s[1], value);
             }
         }
 

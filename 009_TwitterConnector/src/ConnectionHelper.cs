@@ -12,32 +12,32 @@ namespace Twitter.Connector
 			bool flag = !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("MaxRateLimitDelay"));
 			if (flag)
 			{
-				executionContext.eP("maxratelimitdelay", connection.GetConnectionProperty("MaxRateLimitDelay"));
+				executionContext.SetValue("maxratelimitdelay", connection.GetConnectionProperty("MaxRateLimitDelay"));
 			}
 			flag = !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("RecordToFile"));
 			if (flag)
 			{
-				executionContext.eP("recordtofile", connection.GetConnectionProperty("RecordToFile"));
+				executionContext.SetValue("recordtofile", connection.GetConnectionProperty("RecordToFile"));
 			}
 			flag = !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("OAuthLaunchBrowserCmd"));
 			if (flag)
 			{
-				executionContext.eP("launch_browser_cmd", connection.GetConnectionProperty("OAuthLaunchBrowserCmd"));
+				executionContext.SetValue("launch_browser_cmd", connection.GetConnectionProperty("OAuthLaunchBrowserCmd"));
 			}
 			flag = !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("CallbackUrl"));
 			if (flag)
 			{
-				executionContext.eP("callbackurl", connection.GetConnectionProperty("CallbackUrl"));
+				executionContext.SetValue("callbackurl", connection.GetConnectionProperty("CallbackUrl"));
 			}
 			flag = !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("streampagesize"));
 			if (flag)
 			{
-				executionContext.eP("streampagesize", connection.GetConnectionProperty("streampagesize"));
+				executionContext.SetValue("streampagesize", connection.GetConnectionProperty("streampagesize"));
 			}
 			flag = !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("streamtimeout"));
 			if (flag)
 			{
-				executionContext.eP("streamtimeout", connection.GetConnectionProperty("streamtimeout"));
+				executionContext.SetValue("streamtimeout", connection.GetConnectionProperty("streamtimeout"));
 			}
 			// These are the starting values, and the branches below may replace them. When no
 			// branch assigns them, the connection's own entries go through unchanged.
@@ -89,7 +89,7 @@ namespace Twitter.Connector
 				{
 					clientId = defaultClientId;
 					clientSecret = defaultClientSecret;
-					executionContext.eP("IsEvdeFenOAuth", "true");
+					executionContext.SetValue("IsEvdeFenOAuth", "true");
 				}
 			}
 			else
@@ -133,7 +133,7 @@ namespace Twitter.Connector
 							accessTokenSecret = connection.GetConnectionProperty("_persist_oauthaccesstokensecret");
 							clientId = defaultClientId;
 							clientSecret = defaultClientSecret;
-							executionContext.eP("IsEvdeFenOAuth", "true");
+							executionContext.SetValue("IsEvdeFenOAuth", "true");
 						}
 						else
 						{
@@ -170,23 +170,23 @@ namespace Twitter.Connector
 			flag = defaultClientId.Equals(clientId) || requiresAuthorization;
 			if (!flag)
 			{
-				executionContext.eP("use_app_only_authentication", StringHelper.ParseBoolean(connection.GetConnectionProperty("useapponlyauthentication"), false).ToString());
+				executionContext.SetValue("use_app_only_authentication", StringHelper.ParseBoolean(connection.GetConnectionProperty("useapponlyauthentication"), false).ToString());
 			}
 			else
 			{
-				executionContext.eP("use_app_only_authentication", "false");
+				executionContext.SetValue("use_app_only_authentication", "false");
 			}
 			// Authorization runs before the persistence steps below, so the tokens it returns are
 			// the ones stored.
 			flag = requiresAuthorization;
 			if (flag)
 			{
-				executionContext.eP("oauth_client_id", clientId);
-				executionContext.eP("oauth_client_secret", clientSecret);
+				executionContext.SetValue("oauth_client_id", clientId);
+				executionContext.SetValue("oauth_client_secret", clientSecret);
 				TwitterOAuthHandler oauthHandler = new TwitterOAuthHandler();
 				oauthHandler.PersistTokens(operationContext, executionContext, "Web");
 				// The authmode entry is cleared once authorization has finished.
-				executionContext.eP("authmode", "");
+				executionContext.SetValue("authmode", "");
 				accessToken = oauthHandler.AccessToken;
 				accessTokenSecret = oauthHandler.SecretKey;
 			}
@@ -226,20 +226,20 @@ namespace Twitter.Connector
 				{
 				}
 			}
-			executionContext.eP("oauth_client_id", clientId);
-			executionContext.eP("oauth_client_secret", clientSecret);
-			executionContext.eP("token", accessToken);
-			executionContext.eP("secret_key", accessTokenSecret);
+			executionContext.SetValue("oauth_client_id", clientId);
+			executionContext.SetValue("oauth_client_secret", clientSecret);
+			executionContext.SetValue("token", accessToken);
+			executionContext.SetValue("secret_key", accessTokenSecret);
 			flag = !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("searchterms"));
 			if (flag)
 			{
-				executionContext.eP("searchterms", connection.GetConnectionProperty("searchterms"));
+				executionContext.SetValue("searchterms", connection.GetConnectionProperty("searchterms"));
 			}
 			// The key changes case here: accountid is read and AccountId is written.
 			flag = !StringHelper.IsNullOrEmpty(executionContext.LL("accountid")) || StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("accountid"));
 			if (!flag)
 			{
-				executionContext.eP("AccountId", connection.GetConnectionProperty("accountid"));
+				executionContext.SetValue("AccountId", connection.GetConnectionProperty("accountid"));
 			}
 		}
 
@@ -253,7 +253,7 @@ namespace Twitter.Connector
 				bool flag = !StringHelper.IsNullOrEmpty(operationContext.GetInput(name));
 				if (flag)
 				{
-					executionContext.eP(name, operationContext.GetInput(name));
+					executionContext.SetValue(name, operationContext.GetInput(name));
 				}
 				index++;
 			}

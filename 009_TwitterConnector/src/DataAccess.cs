@@ -53,7 +53,7 @@ namespace Twitter.Connector
                 method = null;
                 foreach (QueryParameter p in parameters)
                     if (p.GetOriginalValue() != null)
-                        input.eP(p.GetName().TrimStart('@'), Convert.ToString(p.GetOriginalValue(), CultureInfo.InvariantCulture));
+                        input.SetValue(p.GetName().TrimStart('@'), Convert.ToString(p.GetOriginalValue(), CultureInfo.InvariantCulture));
                 columns = OutputColumns(script, name);
             }
             else
@@ -85,7 +85,7 @@ namespace Twitter.Connector
                 {
                     string name = value.StartsWith("_input.") ? value.Substring(7) : value;
                     if (StringHelper.IsNullOrEmpty(input.LL(name)) || !value.StartsWith("_input."))
-                        input.eP(name, a.TryGetValue("value", out value) ? value : "");
+                        input.SetValue(name, a.TryGetValue("value", out value) ? value : "");
                 }
                 else if (step.Groups[1].Value == "throw")
                 {
@@ -184,7 +184,7 @@ namespace Twitter.Connector
                 return;
             SqlValue v = value.Evaluate();
             if (v.GetValueType() != SqlValueType.NULL)
-                input.eP(column.GetColumnName().ToLowerInvariant(), v.GetValueAsString(""));
+                input.SetValue(column.GetColumnName().ToLowerInvariant(), v.GetValueAsString(""));
         }
 
         /// <summary>The outputs a procedure's script declares, as its result columns.</summary>

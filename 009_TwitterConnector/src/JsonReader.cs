@@ -76,7 +76,7 @@ namespace Twitter.Connector
             {
                 string v = ValueAt(root, p);
                 if (v != null)
-                    pagingValues.eP((string)paging.Get(p), v);
+                    pagingValues.SetValue((string)paging.Get(p), v);
             }
 
             List<object> elements = new List<object>();
@@ -92,13 +92,13 @@ namespace Twitter.Connector
                 {
                     object node = Find(element, Segments(p), Segments(path).Length);
                     if (node != null)
-                        row.eP((string)elementMap.Get(p), ValueText(node));
+                        row.SetValue((string)elementMap.Get(p), ValueText(node));
                 }
                 foreach (string p in aggregates.Keys)
                 {
                     object node = Find(element, Segments(p), Segments(path).Length);
                     if (node != null)
-                        row.eP((string)aggregates.Get(p), "XML".Equals(aggregateFormat, StringComparison.OrdinalIgnoreCase) ? ToXml(Last(p), node) : ToJson(node));
+                        row.SetValue((string)aggregates.Get(p), "XML".Equals(aggregateFormat, StringComparison.OrdinalIgnoreCase) ? ToXml(Last(p), node) : ToJson(node));
                 }
                 row.X(pagingValues.i());
                 rows.Add(row);
@@ -262,7 +262,7 @@ namespace Twitter.Connector
             }
             string text = ValueText(node);
             if (text != null && name.Length > 0)
-                row.eP(name + "#", text);
+                row.SetValue(name + "#", text);
         }
 
         internal static string ToJson(object node)
@@ -493,9 +493,9 @@ namespace Twitter.Connector
                 {
                     if (child.NodeType != XmlNodeType.Element)
                         continue;
-                    row.eP(child.Name + "#", child.InnerText);
+                    row.SetValue(child.Name + "#", child.InnerText);
                     foreach (XmlAttribute a in child.Attributes)
-                        row.eP(child.Name + "@" + a.Name + "#", a.Value);
+                        row.SetValue(child.Name + "@" + a.Name + "#", a.Value);
                 }
                 rows.Add(row);
             }

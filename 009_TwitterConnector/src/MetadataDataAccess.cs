@@ -329,7 +329,7 @@ namespace Twitter.Connector {
                             continue;
                         }
                         if (propNames.Contains(name)) {
-                            vals.q(i).eP("Value", this.connection.GetConnectionProperty(name));
+                            vals.q(i).SetValue("Value", this.connection.GetConnectionProperty(name));
                         }
                     }
 
@@ -411,10 +411,10 @@ namespace Twitter.Connector {
             if (catalogs != null) {
                 foreach (CatalogInfo info in catalogs) {
                     ExecutionContext2 col = MetadataRows.NewRow();
-                    col.eP("CatalogName", info.GetCatalogName());
+                    col.SetValue("CatalogName", info.GetCatalogName());
                     if (customizedCols != null) {
                         foreach (CustomColumnMapping map in customizedCols) {
-                            col.eP(map.OutputName, info.GetExtraInfo(map.ExtraInfoKey));
+                            col.SetValue(map.OutputName, info.GetExtraInfo(map.ExtraInfoKey));
                         }
                     }
                     ret.Add(col);
@@ -435,8 +435,8 @@ namespace Twitter.Connector {
             if (schemas != null) {
                 foreach (SchemaInfo info in schemas) {
                     ExecutionContext2 col = MetadataRows.NewRow();
-                    col.eP("CatalogName", info.GetCatalogName());
-                    col.eP("SchemaName", info.GetSchemaName());
+                    col.SetValue("CatalogName", info.GetCatalogName());
+                    col.SetValue("SchemaName", info.GetSchemaName());
                     ret.Add(col);
                 }
             }
@@ -484,14 +484,14 @@ namespace Twitter.Connector {
             for (int i = 0; i < tables.Count(); i++) {
                 ExecutionContext2 col = MetadataRows.NewRow();
                 var info = tables.Get(i);
-                col.eP("CatalogName", info.GetCatalogName());
-                col.eP("SchemaName", info.GetSchemaName());
-                col.eP("TableName", info.GetTableName());
-                col.eP("TableType", info.GetTableType());
-                col.eP("Description", info.GetRemark());
+                col.SetValue("CatalogName", info.GetCatalogName());
+                col.SetValue("SchemaName", info.GetSchemaName());
+                col.SetValue("TableName", info.GetTableName());
+                col.SetValue("TableType", info.GetTableType());
+                col.SetValue("Description", info.GetRemark());
                 if (customizedCols != null) {
                     foreach (CustomColumnMapping map in customizedCols) {
-                        col.eP(map.OutputName, info.GetExtraInfo(map.ExtraInfoKey));
+                        col.SetValue(map.OutputName, info.GetExtraInfo(map.ExtraInfoKey));
                     }
                 }
                 ret.Add(col);
@@ -533,9 +533,9 @@ namespace Twitter.Connector {
                 if (rows != null) {
                     foreach (ExecutionContext2 row in rows) {
                         ExecutionContext2 col = MetadataRows.NewRow();
-                        col.eP("Id", row.LL(StringHelper.IsNullOrEmpty(key) ? "Id" : key));
-                        col.eP("Batch", batch);
-                        col.eP("Operation", operation);
+                        col.SetValue("Id", row.LL(StringHelper.IsNullOrEmpty(key) ? "Id" : key));
+                        col.SetValue("Batch", batch);
+                        col.SetValue("Operation", operation);
                         // Message is set only for failed rows that have an error text. Code 404
                         // with text "Not found" gives "404:Not found". A text with no code gives
                         // just "FAILED".
@@ -544,7 +544,7 @@ namespace Twitter.Connector {
                             string errcode = row.LL("ErrorStatusCode");
                             if (!StringHelper.IsNullOrEmpty(errstr)) {
                                 string msg = StringHelper.IsNullOrEmpty(errcode) ? "FAILED" : errcode + ":" + errstr;
-                                col.eP("Message", msg);
+                                col.SetValue("Message", msg);
                             }
                         }
                         ret.Add(col);
@@ -571,16 +571,16 @@ namespace Twitter.Connector {
                         while (reader.Next()) {
                             ExecutionContext2 col = MetadataRows.NewRow();
                             if (id > -1) {
-                                col.eP("Id", (string)reader.GetValue(id, 16));
+                                col.SetValue("Id", (string)reader.GetValue(id, 16));
                             }
-                            col.eP("Batch", batch);
-                            col.eP("Operation", operation);
+                            col.SetValue("Batch", batch);
+                            col.SetValue("Operation", operation);
                             if (!(bool)reader.GetValue(success, 3)) {
                                 string errstr = (string)reader.GetValue(errorMessage, 16);
                                 string errcode = (string)reader.GetValue(errorCode, 16);
                                 if (!StringHelper.IsNullOrEmpty(errstr)) {
                                     string msg = StringHelper.IsNullOrEmpty(errcode) ? "FAILED" : errcode + ":" + errstr;
-                                    col.eP("Message", msg);
+                                    col.SetValue("Message", msg);
                                 }
                             }
                             ret.Add(col);
@@ -615,16 +615,16 @@ namespace Twitter.Connector {
             for (int i = 0; i < indexes.Count(); i++) {
                 ExecutionContext2 col = MetadataRows.NewRow();
                 EvdeFen.Sql.IndexInfo index = indexes.Get(i);
-                col.eP("CatalogName", index.GetCatalogName());
-                col.eP("SchemaName", index.GetSchemaName());
-                col.eP("TableName", index.GetTableName());
-                col.eP("IndexName", index.GetIndexName());
-                col.eP("ColumnName", index.GetColumnName());
-                col.eP("IsUnique", "" + index.GetIsUnique());
-                col.eP("IsPrimary", "" + index.GetIsprimary());
-                col.eP("Type", "" + index.GetType());
-                col.eP("SortOrder", index.GetSortOrder());
-                col.eP("Ordinal_Position", "" + index.GetOrdinal());
+                col.SetValue("CatalogName", index.GetCatalogName());
+                col.SetValue("SchemaName", index.GetSchemaName());
+                col.SetValue("TableName", index.GetTableName());
+                col.SetValue("IndexName", index.GetIndexName());
+                col.SetValue("ColumnName", index.GetColumnName());
+                col.SetValue("IsUnique", "" + index.GetIsUnique());
+                col.SetValue("IsPrimary", "" + index.GetIsprimary());
+                col.SetValue("Type", "" + index.GetType());
+                col.SetValue("SortOrder", index.GetSortOrder());
+                col.SetValue("Ordinal_Position", "" + index.GetOrdinal());
 
                 ret.Add(col);
             }
@@ -650,15 +650,15 @@ namespace Twitter.Connector {
             for (int i = 0; i < views.Count(); i++) {
                 ExecutionContext2 col = MetadataRows.NewRow();
                 TableInfo info = views.Get(i);
-                col.eP("CatalogName", info.GetCatalogName());
-                col.eP("SchemaName", info.GetSchemaName());
-                col.eP("TableName", info.GetTableName());
-                col.eP("TableType", info.GetTableType());
-                col.eP("Description", info.GetRemark());
-                col.eP("IsUpdateable", GetIsUpdateable(info, "VIEW"));
+                col.SetValue("CatalogName", info.GetCatalogName());
+                col.SetValue("SchemaName", info.GetSchemaName());
+                col.SetValue("TableName", info.GetTableName());
+                col.SetValue("TableType", info.GetTableType());
+                col.SetValue("Description", info.GetRemark());
+                col.SetValue("IsUpdateable", GetIsUpdateable(info, "VIEW"));
                 if (customizedCols != null) {
                     foreach (CustomColumnMapping map in customizedCols) {
-                        col.eP(map.OutputName, info.GetExtraInfo(map.ExtraInfoKey));
+                        col.SetValue(map.OutputName, info.GetExtraInfo(map.ExtraInfoKey));
                     }
                 }
                 ret.Add(col);
@@ -828,12 +828,12 @@ namespace Twitter.Connector {
                 if (colname != null && !StringHelper.EqualsIgnoreCase(colname, cols.B(index))) {
                     continue;
                 }
-                col.eP("CatalogName", col2.GetCatalogName());
-                col.eP("SchemaName", col2.GetSchemaName());
-                col.eP("TableName", col2.GetTableName());
-                col.eP("ColumnName", col2.GetColumnName());
+                col.SetValue("CatalogName", col2.GetCatalogName());
+                col.SetValue("SchemaName", col2.GetSchemaName());
+                col.SetValue("TableName", col2.GetTableName());
+                col.SetValue("ColumnName", col2.GetColumnName());
                 var datatype = col2.GetDataType();
-                col.eP("DataType", "" + datatype);
+                col.SetValue("DataType", "" + datatype);
                 string datatypename = null;
                 if (this.dataTypeExtension != null) {
                     datatypename = this.dataTypeExtension.GetDataTypeName(col2);
@@ -843,46 +843,46 @@ namespace Twitter.Connector {
                 if (StringHelper.IsNullOrEmpty(datatypename)) {
                     datatypename = DataTypeNames.Of(datatype);
                 }
-                col.eP("DataTypeName", datatypename);
+                col.SetValue("DataTypeName", datatypename);
                 // Length, NumericScale and NumericPrecision are omitted when the source reports
                 // -1, so the cells stay unset.
                 if (col2.GetColumnSize() > -1) {
-                    col.eP("Length", "" + col2.GetColumnSize());
+                    col.SetValue("Length", "" + col2.GetColumnSize());
                 }
                 if (col2.GetScale() > -1) {
-                    col.eP("NumericScale", "" + col2.GetScale());
+                    col.SetValue("NumericScale", "" + col2.GetScale());
                 }
-                col.eP("IsNullable", "" + col2.GetIsNullable());
-                col.eP("Description", col2.GetDescription());
-                col.eP("Ordinal", "" + col2.GetOrdinal());
-                col.eP("IsAutoIncrement", "" + col2.GetIsAutoIncrement());
-                col.eP("IsGeneratedColumn", "" + col2.GetIsDbGenerated());
-                col.eP("IsOwnedByDb", "" + col2.GetIsOwnedByDB());
-                col.eP("IsReadOnly", "" + col2.GetIsReadonly());
+                col.SetValue("IsNullable", "" + col2.GetIsNullable());
+                col.SetValue("Description", col2.GetDescription());
+                col.SetValue("Ordinal", "" + col2.GetOrdinal());
+                col.SetValue("IsAutoIncrement", "" + col2.GetIsAutoIncrement());
+                col.SetValue("IsGeneratedColumn", "" + col2.GetIsDbGenerated());
+                col.SetValue("IsOwnedByDb", "" + col2.GetIsOwnedByDB());
+                col.SetValue("IsReadOnly", "" + col2.GetIsReadonly());
 
-                col.eP("IsKey", "" + col2.GetIsKey());
+                col.SetValue("IsKey", "" + col2.GetIsKey());
                 if (col2.GetIsKey()) {
-                    col.eP("PrimaryKeyName", col2.GetExtraInfo("PrimaryKeyName"));
+                    col.SetValue("PrimaryKeyName", col2.GetExtraInfo("PrimaryKeyName"));
                 }
                 var isArray = StringHelper.ParseBoolean(col2.GetExtraInfo("IsArray"), false);
-                col.eP("IsArray", isArray ? "true" : "false");
-                col.eP("IsPseudoColumn", isPsuedoColumn ? "true" : "false");
+                col.SetValue("IsArray", isArray ? "true" : "false");
+                col.SetValue("IsPseudoColumn", isPsuedoColumn ? "true" : "false");
                 if (col2.GetPrecision() > -1) {
-                    col.eP("NumericPrecision", "" + col2.GetPrecision());
+                    col.SetValue("NumericPrecision", "" + col2.GetPrecision());
                 }
                 if (customizedCols != null) {
                     foreach (CustomColumnMapping map in customizedCols) {
-                        col.eP(map.OutputName, col2.GetExtraInfo(map.ExtraInfoKey));
+                        col.SetValue(map.OutputName, col2.GetExtraInfo(map.ExtraInfoKey));
                     }
                 }
 
-                col.eP("IsHidden", "" + col2.GetIsHidden());
+                col.SetValue("IsHidden", "" + col2.GetIsHidden());
 
                 // For key-only listings these two flags are set last, overriding what the column
                 // source reported.
                 if (keyType == 3) {
-                    col.eP("IsKey", "true");
-                    col.eP("IsForeignKey", "false");
+                    col.SetValue("IsKey", "true");
+                    col.SetValue("IsForeignKey", "false");
                 }
                 ret.Add(col);
             }
@@ -934,16 +934,16 @@ namespace Twitter.Connector {
             IResultSink<ExecutionContext2> ret = new IResultSink<ExecutionContext2>();
             foreach (var col in pkcols) {
                 ExecutionContext2 row = MetadataRows.NewRow();
-                row.eP("CatalogName", col.GetCatalogName());
-                row.eP("SchemaName", col.GetSchemaName());
-                row.eP("TableName", col.GetTableName());
-                row.eP("ColumnName", col.GetColumnName());
-                row.eP("IsKey", "true");
-                row.eP("IsForeignKey", "false");
+                row.SetValue("CatalogName", col.GetCatalogName());
+                row.SetValue("SchemaName", col.GetSchemaName());
+                row.SetValue("TableName", col.GetTableName());
+                row.SetValue("ColumnName", col.GetColumnName());
+                row.SetValue("IsKey", "true");
+                row.SetValue("IsForeignKey", "false");
 
                 var pkName = col.GetExtraInfo("PrimaryKeyName");
                 if (!StringHelper.IsNullOrEmpty(pkName)) {
-                    row.eP("PrimaryKeyName", pkName);
+                    row.SetValue("PrimaryKeyName", pkName);
                 }
 
                 ret.Add(row);
@@ -986,23 +986,23 @@ namespace Twitter.Connector {
             foreach (EvdeFen.Sql.ForeignKeyInfo col in columns) {
                 ExecutionContext2 row = MetadataRows.NewRow();
 
-                row.eP("CatalogName", col.GetFkCatalogName());
-                row.eP("SchemaName", col.GetFkSchemaName());
-                row.eP("TableName", col.GetFkTableName());
-                row.eP("ColumnName", col.GetFkColumnName());
-                row.eP("IsKey", "false");
-                row.eP("IsForeignKey", "true");
-                row.eP("PrimaryKeyName", col.GetPkName());
-                row.eP("ForeignKeyName", col.GetFkName());
+                row.SetValue("CatalogName", col.GetFkCatalogName());
+                row.SetValue("SchemaName", col.GetFkSchemaName());
+                row.SetValue("TableName", col.GetFkTableName());
+                row.SetValue("ColumnName", col.GetFkColumnName());
+                row.SetValue("IsKey", "false");
+                row.SetValue("IsForeignKey", "true");
+                row.SetValue("PrimaryKeyName", col.GetPkName());
+                row.SetValue("ForeignKeyName", col.GetFkName());
                 var pkCatalog = col.GetPkCatalogName();
                 // A missing referenced catalog or schema falls back to the connection's current
                 // one, so these cells are filled whenever the connection has such a value.
-                row.eP("ReferencedCatalogName", (pkCatalog != null) ? pkCatalog : this.connection.GetCatalogName());
+                row.SetValue("ReferencedCatalogName", (pkCatalog != null) ? pkCatalog : this.connection.GetCatalogName());
                 var pkSchema = col.GetPkSchemaName();
-                row.eP("ReferencedSchemaName", (pkSchema != null) ? pkSchema : this.connection.GetSchemaName());
-                row.eP("ReferencedTableName", col.GetPkTableName());
-                row.eP("ReferencedColumnName", col.GetPkColumnName());
-                row.eP("ForeignKeyType", fktype);
+                row.SetValue("ReferencedSchemaName", (pkSchema != null) ? pkSchema : this.connection.GetSchemaName());
+                row.SetValue("ReferencedTableName", col.GetPkTableName());
+                row.SetValue("ReferencedColumnName", col.GetPkColumnName());
+                row.SetValue("ForeignKeyType", fktype);
 
                 ret.Add(row);
             }
@@ -1030,11 +1030,11 @@ namespace Twitter.Connector {
             for (int i = 0; i < procs.Count(); i++) {
                 ExecutionContext2 col = MetadataRows.NewRow();
                 EvdeFen.Sql.SpInfo row = procs.Get(i);
-                col.eP("CatalogName", row.GetCatalogName());
-                col.eP("SchemaName", row.GetSchemaName());
-                col.eP("ProcedureName", row.GetProcedureName());
-                col.eP("Description", row.GetDescription());
-                col.eP("ProcedureType", row.GetProcedureType());
+                col.SetValue("CatalogName", row.GetCatalogName());
+                col.SetValue("SchemaName", row.GetSchemaName());
+                col.SetValue("ProcedureName", row.GetProcedureName());
+                col.SetValue("Description", row.GetDescription());
+                col.SetValue("ProcedureType", row.GetProcedureType());
                 rows.Add(col);
             }
             return rows;
@@ -1062,22 +1062,22 @@ namespace Twitter.Connector {
             for (int i = 0; i < aprams.Count(); i++) {
                 ExecutionContext2 col = MetadataRows.NewRow();
                 EvdeFen.Sql.SpParameterInfo row = aprams.Get(i);
-                col.eP("CatalogName", row.GetCatalogName());
-                col.eP("SchemaName", row.GetSchemaName());
-                col.eP("ProcedureName", row.GetProcedureName());
-                col.eP("ColumnName", row.GetParameterName());
-                col.eP("Direction", "" + row.GetParamType());
-                col.eP("DataType", "" + row.GetDataType());
-                col.eP("DataTypeName", row.GetDataTypeName());
-                col.eP("NumericPrecision", "" + row.GetPrecision());
-                col.eP("Length", "" + row.GetColumnSize());
-                col.eP("NumbericScale", "" + row.GetScale());
-                col.eP("IsNullable", "" + row.GetIsNullable());
-                col.eP("IsRequired", "" + row.GetIsRequired());
+                col.SetValue("CatalogName", row.GetCatalogName());
+                col.SetValue("SchemaName", row.GetSchemaName());
+                col.SetValue("ProcedureName", row.GetProcedureName());
+                col.SetValue("ColumnName", row.GetParameterName());
+                col.SetValue("Direction", "" + row.GetParamType());
+                col.SetValue("DataType", "" + row.GetDataType());
+                col.SetValue("DataTypeName", row.GetDataTypeName());
+                col.SetValue("NumericPrecision", "" + row.GetPrecision());
+                col.SetValue("Length", "" + row.GetColumnSize());
+                col.SetValue("NumbericScale", "" + row.GetScale());
+                col.SetValue("IsNullable", "" + row.GetIsNullable());
+                col.SetValue("IsRequired", "" + row.GetIsRequired());
                 var isArray = StringHelper.ParseBoolean(row.GetExtraInfo("IsArray"), false);
-                col.eP("IsArray", isArray ? "true" : "false");
-                col.eP("Description", row.GetDescription());
-                col.eP("Ordinal", "" + row.GetOrdinal());
+                col.SetValue("IsArray", isArray ? "true" : "false");
+                col.SetValue("Description", row.GetDescription());
+                col.SetValue("Ordinal", "" + row.GetOrdinal());
                 rows.Add(col);
             }
             return rows;
@@ -1104,12 +1104,12 @@ namespace Twitter.Connector {
         /// </summary>
         private static ExecutionContext2 BuildQueryStatsRow(QueryStatsEntry task) {
             ExecutionContext2 col = MetadataRows.NewRow();
-            col.eP("Id", task.Id);
-            col.eP("ConnectionId", task.ConnectionId);
-            col.eP("Sql", task.Sql);
-            col.eP("IsRunning", task.Running ? "true" : "false");
-            col.eP("StartTime", (task.StartTime == null) ? null : task.StartTime.Ax("yyyy-MM-dd HH:mm:ss"));
-            col.eP("AffectedRows", "" + task.RowsAffected);
+            col.SetValue("Id", task.Id);
+            col.SetValue("ConnectionId", task.ConnectionId);
+            col.SetValue("Sql", task.Sql);
+            col.SetValue("IsRunning", task.Running ? "true" : "false");
+            col.SetValue("StartTime", (task.StartTime == null) ? null : task.StartTime.Ax("yyyy-MM-dd HH:mm:ss"));
+            col.SetValue("AffectedRows", "" + task.RowsAffected);
             return col;
         }
 
@@ -1131,25 +1131,25 @@ namespace Twitter.Connector {
 
             while (task.Next()) {
                 ExecutionContext2 col = MetadataRows.NewRow();
-                col.eP("ReplicateId", task.ReplicateId());
-                col.eP("Query", task.Query());
-                col.eP("Source", task.Source());
-                col.eP("Destination", task.Destination());
-                col.eP("Other", task.Other());
+                col.SetValue("ReplicateId", task.ReplicateId());
+                col.SetValue("Query", task.Query());
+                col.SetValue("Source", task.Source());
+                col.SetValue("Destination", task.Destination());
+                col.SetValue("Other", task.Other());
                 if (task.LastModTime() != null) {
                     // Timestamps use "yyyy-MM-dd'T'HH:mm:ssZ". Cells whose source value is null
                     // are left unset.
-                    col.eP("LastModTime", task.LastModTime().Ax("yyyy-MM-dd'T'HH:mm:ssZ"));
+                    col.SetValue("LastModTime", task.LastModTime().Ax("yyyy-MM-dd'T'HH:mm:ssZ"));
                 }
                 if (task.LastRunTime() != null) {
-                    col.eP("LastRunTime", task.LastRunTime().Ax("yyyy-MM-dd'T'HH:mm:ssZ"));
+                    col.SetValue("LastRunTime", task.LastRunTime().Ax("yyyy-MM-dd'T'HH:mm:ssZ"));
                 }
-                col.eP("AffectedRows", "" + task.AffectedRows());
+                col.SetValue("AffectedRows", "" + task.AffectedRows());
                 if (task.Info() != null) {
-                    col.eP("Info", task.Info());
+                    col.SetValue("Info", task.Info());
                 }
                 if (task.Status() != null) {
-                    col.eP("Status", task.Status());
+                    col.SetValue("Status", task.Status());
                 }
                 rows.Add(col);
             }
@@ -1746,16 +1746,16 @@ namespace Twitter.Connector {
         private IResultSink<ExecutionContext2> GetInformationRows() {
             var rows = new IResultSink<ExecutionContext2>();
             ExecutionContext2 row = MetadataRows.NewRow();
-            row.eP("Product", ProviderInfo.GetConnectionValue("Product"));
-            row.eP("Version", ProviderInfo.GetConnectionValue("Version"));
-            row.eP("Datasource", ProviderInfo.GetConnectionValue("Datasource"));
-            row.eP("NodeId", ProviderInfo.GetConnectionValue("NodeId"));
-            row.eP("HelpURL", ProviderInfo.GetConnectionValue("HelpURL"));
-            row.eP("License", ProviderInfo.GetConnectionValue("License"));
-            row.eP("Location", ProviderInfo.GetConnectionValue("Location"));
-            row.eP("Environment", ProviderInfo.GetConnectionValue("Environment"));
-            row.eP("DataSyncVersion", ProviderInfo.GetConnectionValue("DataSyncVersion"));
-            row.eP("DataSyncCategory", ProviderInfo.GetConnectionValue("DataSyncCategory"));
+            row.SetValue("Product", ProviderInfo.GetConnectionValue("Product"));
+            row.SetValue("Version", ProviderInfo.GetConnectionValue("Version"));
+            row.SetValue("Datasource", ProviderInfo.GetConnectionValue("Datasource"));
+            row.SetValue("NodeId", ProviderInfo.GetConnectionValue("NodeId"));
+            row.SetValue("HelpURL", ProviderInfo.GetConnectionValue("HelpURL"));
+            row.SetValue("License", ProviderInfo.GetConnectionValue("License"));
+            row.SetValue("Location", ProviderInfo.GetConnectionValue("Location"));
+            row.SetValue("Environment", ProviderInfo.GetConnectionValue("Environment"));
+            row.SetValue("DataSyncVersion", ProviderInfo.GetConnectionValue("DataSyncVersion"));
+            row.SetValue("DataSyncCategory", ProviderInfo.GetConnectionValue("DataSyncCategory"));
             rows.Add(row);
             return rows;
         }
@@ -1950,15 +1950,15 @@ namespace Twitter.Connector {
 
         private static ExecutionContext2 CreateSqlInfoRow(string name, string value) {
             ExecutionContext2 row = MetadataRows.NewRow();
-            row.eP("NAME", name);
-            row.eP("VALUE", value);
+            row.SetValue("NAME", name);
+            row.SetValue("VALUE", value);
             return row;
         }
 
         private static ExecutionContext2 CreateOptionRow(string name, string value) {
             ExecutionContext2 row = MetadataRows.NewRow();
-            row.eP("Name", name);
-            row.eP("Value", value);
+            row.SetValue("Name", name);
+            row.SetValue("Value", value);
             return row;
         }
 

@@ -136,7 +136,7 @@ namespace Twitter.Connector
                 TwitterConnectorBase.UrlEncode(context.GetInput("oauth_client_id")) + ":" + TwitterConnectorBase.UrlEncode(context.GetInput("oauth_client_secret"))));
             ExecutionContext2 settings = context.WA();
             StringHelper.CopyValues(context.Wu(), settings, true);
-            settings.eP("authorization", "Basic " + basic);
+            settings.SetValue("authorization", "Basic " + basic);
             RequestInfo info = new RequestInfo(settings);
             RequestBuilder builder = new RequestBuilder(info);
             string response;

@@ -22,8 +22,8 @@ namespace Twitter.Connector {
         String curl = this.Request.LL("callbackurl");
         if (!curl.EndsWith("/"))
           curl += "/";
-        this.Request.eP("callbackurl", curl + "?state=" + this.Request.LL("state"));
-        this.Request.eP("state", null);
+        this.Request.SetValue("callbackurl", curl + "?state=" + this.Request.LL("state"));
+        this.Request.SetValue("state", null);
       }
 
       //if it already has a token, skip the auth provider and assume it knows what it's doing
@@ -35,8 +35,8 @@ namespace Twitter.Connector {
         try {
           // The auth command reads token and secret_key, so the authtoken and authkey inputs are
           // copied onto those names first.
-          this.Request.eP("token", this.Request.LL("authtoken"));
-          this.Request.eP("secret_key", this.Request.LL("authkey"));
+          this.Request.SetValue("token", this.Request.LL("authtoken"));
+          this.Request.SetValue("secret_key", this.Request.LL("authkey"));
           context.IR(new TwitterAuthCommand(), this.Request, this);
         } catch (System.Exception ex) {
           throw new ApiException(ex);

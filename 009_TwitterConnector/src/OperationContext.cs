@@ -220,10 +220,10 @@ namespace Twitter.Connector
         public ExecutionContext2 GetOutput() { return output; }
         public ExecutionContext2 GetRecord() { return output; }
         public ExecutionContext2 CurrentItem() { return output; }
-        public void yL(string name, string value) { output.eP(name, value); }
-        public void AddOutput(string name, string value) { output.eP(name, value); }
-        public void SetOutput(string name, string value) { output.eP(name, value); }
-        public void It(string name, string value, int flags) { output.eP(name, value); }
+        public void yL(string name, string value) { output.SetValue(name, value); }
+        public void AddOutput(string name, string value) { output.SetValue(name, value); }
+        public void SetOutput(string name, string value) { output.SetValue(name, value); }
+        public void It(string name, string value, int flags) { output.SetValue(name, value); }
 
         public void WZ(string pattern)
         {

@@ -69,7 +69,7 @@ namespace Twitter.Connector
             {
                 RecordAdapter row = new RecordAdapter();
                 for (int c = 0; c < Columns.Length; c++)
-                    row.eP(Columns[c], flat[i + c]);
+                    row.SetValue(Columns[c], flat[i + c]);
                 rows.Add(row);
             }
         }
@@ -82,7 +82,7 @@ namespace Twitter.Connector
         {
             RecordAdapter row = new RecordAdapter();
             for (int c = 0; c < Columns.Length && c < values.Length; c++)
-                row.eP(Columns[c], values[c]);
+                row.SetValue(Columns[c], values[c]);
             rows.Add(row);
         }
 

@@ -134,7 +134,7 @@ namespace Twitter.Connector
             return Find(name, index);
         }
 
-        public void eP(string name, string value)
+        public void SetValue(string name, string value)
         {
             if (name.EndsWith("#"))
             {
@@ -154,12 +154,7 @@ namespace Twitter.Connector
 
         public void Set(string name, string value)
         {
-            eP(name, value);
-        }
-
-        public void SetValue(string name, string value)
-        {
-            eP(name, value);
+            SetValue(name, value);
         }
 
         /// <summary>The number of values under name.</summary>

@@ -130,9 +130,9 @@ namespace Twitter.Connector
             {
                 if (!overwrite && target.LF(name) > 0)
                     continue;
-                target.eP(name, null);
+                target.SetValue(name, null);
                 for (int i = 0; i < source.LF(name); i++)
-                    target.eP(name + "#", source.eD(name, i));
+                    target.SetValue(name + "#", source.eD(name, i));
             }
         }
 
@@ -142,11 +142,11 @@ namespace Twitter.Connector
         /// </summary>
         public static void SetErrorPaths(ExecutionContext2 request, string[] messagePaths, string[] codePaths, string[] duplicateCodePaths, string[] unavailableCodes, string matchMode)
         {
-            foreach (string p in messagePaths) request.eP("errormessagepath#", p);
-            foreach (string p in codePaths) request.eP("errorcodepath#", p);
-            foreach (string p in duplicateCodePaths) request.eP("duplicateerrorcodepath#", p);
-            foreach (string c in unavailableCodes) request.eP("unavailablecode#", c);
-            request.eP("errorcodematch", matchMode);
+            foreach (string p in messagePaths) request.SetValue("errormessagepath#", p);
+            foreach (string p in codePaths) request.SetValue("errorcodepath#", p);
+            foreach (string p in duplicateCodePaths) request.SetValue("duplicateerrorcodepath#", p);
+            foreach (string c in unavailableCodes) request.SetValue("unavailablecode#", c);
+            request.SetValue("errorcodematch", matchMode);
         }
     }
 

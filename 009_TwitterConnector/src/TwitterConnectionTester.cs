@@ -19,15 +19,15 @@ namespace Twitter.Connector{
       // failure is rewrapped with its message.
       if (!StringHelper.IsNullOrEmpty(accessToken) && !StringHelper.IsNullOrEmpty(accessTokenSecret) && !useAppOnlyAuth) {
         try {
-          this.Request.eP("user", ""); 
-          this.Request.eP("password", "");
+          this.Request.SetValue("user", ""); 
+          this.Request.SetValue("password", "");
           ((ContextWrapper)context).IR((ICommand)new HomeTimelineHandler(), this.Request, (IRowReceiver)this);
         }
         catch (System.Exception ex) {
           throw ErrorMessages.CreateException("Test Connection", "Could not authenticate to Twitter: {0}", new object[]{StringHelper.GetMessage(ex)});
         }
       } else if(useAppOnlyAuth && !StringHelper.IsNullOrEmpty(accessToken)) {
-        this.Request.eP("searchterms", "example");
+        this.Request.SetValue("searchterms", "example");
         ((ContextWrapper)context).IR((ICommand)new SearchTweetsHandler(), this.Request, (IRowReceiver)this);
       } else {
         throw ErrorMessages.CreateException("Test Connection", "Could not authenticate to Twitter. Please enter your user credentials to authenticate.", new object[0]);

@@ -30,9 +30,9 @@ namespace Twitter.Connector {
     /// </summary>
     public void PersistTokens(IOperationContext context, ExecutionContext2 request, string authMode) {
       ConnectionInfo connection = (ConnectionInfo) context.LR("connection");
-      request.eP("authmode", authMode);
-      request.eP("user", connection.GetConnectionProperty("user"));
-      request.eP("password", connection.GetConnectionProperty("password"));
+      request.SetValue("authmode", authMode);
+      request.SetValue("user", connection.GetConnectionProperty("user"));
+      request.SetValue("password", connection.GetConnectionProperty("password"));
 
       // The command calls CollectResponse, so responses is filled when this returns. Only the
       // first response is read.

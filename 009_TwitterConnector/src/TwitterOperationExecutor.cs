@@ -94,14 +94,14 @@ namespace Twitter.Connector{
         this.language = StringHelper.IfEmpty(this.Request.LL("Language"), (string)null);
         this.locations = StringHelper.IfEmpty(this.Request.LL("Locations"), (string)null);
         MapColumns(new StringCollection<string>(), new ItemBag());
-        this.Request.eP("timeout", "0");
-        this.Request.eP("streamtype", "public");
+        this.Request.SetValue("timeout", "0");
+        this.Request.SetValue("streamtype", "public");
         // A positive timeout forces one row per poll; zero or negative means no timeout and keeps
         // the configured page size, default 50.
         if (this.streamTimeout <= 0) {
           this.streamTimeout = 0;
         } else {
-          this.Request.eP("streampagesize", "1");
+          this.Request.SetValue("streampagesize", "1");
           pageSize = 1;
         }
 
@@ -129,17 +129,17 @@ namespace Twitter.Connector{
             while (cursor.MoveNext()){
               string name = (string)cursor.GetCurrent();
               string value = (string)filters.Get(name);
-              this.Request.eP("parameter:name#", name);
-              this.Request.eP("parameter:value#", value);
+              this.Request.SetValue("parameter:name#", name);
+              this.Request.SetValue("parameter:value#", value);
             }
 
             int limit = Query.GetSelect().GetLimit();
             if (limit > 0) {
-              this.Request.eP("limit", limit + "");
+              this.Request.SetValue("limit", limit + "");
             }
 
-            this.Request.eP("streamtimeout", this.streamTimeout + "");
-            this.Request.eP("usehttpkeepalive", "false");
+            this.Request.SetValue("streamtimeout", this.streamTimeout + "");
+            this.Request.SetValue("usehttpkeepalive", "false");
             // The new stream is stored under "iterator" so the next page request resumes it
             // instead of reconnecting.
             stream = base.Context.yn((ICommand)new FilterStreamOperation(), this.Request);
@@ -184,17 +184,17 @@ namespace Twitter.Connector{
           } else if (!StringHelper.IsNullOrEmpty(context.GetInput("user_id")) || !StringHelper.IsNullOrEmpty(context.GetInput("screen_name"))) {
             this.OperationName = "twitterStatusUserTimeline";
           } else if (!StringHelper.IsNullOrEmpty(context.GetInput("from_user_screen_name"))) {
-            this.Request.eP("screen_name", context.GetInput("from_user_screen_name"));
+            this.Request.SetValue("screen_name", context.GetInput("from_user_screen_name"));
             this.OperationName = "twitterStatusUserTimeline";
           } else if (!StringHelper.IsNullOrEmpty(context.GetInput("from_user_id"))) {
-            this.Request.eP("user_id", context.GetInput("from_user_id"));
+            this.Request.SetValue("user_id", context.GetInput("from_user_id"));
             this.OperationName = "twitterStatusUserTimeline";
           } else if (!StringHelper.IsNullOrEmpty(context.GetInput("list_id")) || !StringHelper.IsNullOrEmpty(context.GetInput("slug")) && (!StringHelper.IsNullOrEmpty(context.GetInput("owner_user_id")) || !StringHelper.IsNullOrEmpty(context.GetInput("owner_screen_name")))) {
             this.OperationName = "twitterListStatuses";
           } else if (!StringHelper.IsNullOrEmpty(context.GetInput("searchterms"))) {
             this.OperationName = "twitterSearch";
           } else if (!StringHelper.IsNullOrEmpty(ConnectionHelper.GetSearchTerms(Connection))) {
-            this.Request.eP("searchterms", ConnectionHelper.GetSearchTerms(Connection));
+            this.Request.SetValue("searchterms", ConnectionHelper.GetSearchTerms(Connection));
             this.OperationName = "twitterSearch";
           } else if (StringHelper.IsNullOrEmpty(accessToken) || StringHelper.IsNullOrEmpty(accessTokenSecret)) {
             throw ErrorMessages.CreateException("Operation", "You must specify the SearchTerms, User, or List fields to retrieve Tweets with application-only authentication.", new object[0]);
@@ -204,7 +204,7 @@ namespace Twitter.Connector{
           if (!StringHelper.IsNullOrEmpty(context.GetInput("id"))) {
             this.OperationName = "twitterStatusRetweet";
           } else if (!StringHelper.IsNullOrEmpty(context.GetInput("retweetid"))) {
-            this.Request.eP("id", context.GetInput("retweetid"));
+            this.Request.SetValue("id", context.GetInput("retweetid"));
             this.OperationName = "twitterStatusRetweet";
           }
         } else if (operationName.Equals("twitterDirectMessageSent") || operationName.Equals("twitterDirectMessageList")) {
@@ -220,13 +220,13 @@ namespace Twitter.Connector{
           // With no user, id or search given, a fixed screen name is looked up so the query still
           // returns a row.
           if (StringHelper.IsNullOrEmpty(context.GetInput("user_id")) && StringHelper.IsNullOrEmpty(context.GetInput("screen_name")) && StringHelper.IsNullOrEmpty(context.GetInput("id")) && StringHelper.IsNullOrEmpty(context.GetInput("searchterms"))) {
-            this.Request.eP("screen_name", "twitter");
+            this.Request.SetValue("screen_name", "twitter");
           } else if (!StringHelper.IsNullOrEmpty(context.GetInput("id"))) {
-            this.Request.eP("user_id", context.GetInput("id"));
+            this.Request.SetValue("user_id", context.GetInput("id"));
           } else if (!StringHelper.IsNullOrEmpty(context.GetInput("searchterms"))) {
             OperationName = "twitterUserSearch";
           } else if (!StringHelper.IsNullOrEmpty(ConnectionHelper.GetSearchTerms(Connection))) {
-            this.Request.eP("searchterms", ConnectionHelper.GetSearchTerms(Connection));
+            this.Request.SetValue("searchterms", ConnectionHelper.GetSearchTerms(Connection));
             this.OperationName = "twitterUserSearch";
           }
 
@@ -241,20 +241,20 @@ namespace Twitter.Connector{
 
         } else if (operationName.Equals("twitterUserFollowers") || operationName.Equals("twitterUserFollowing") || operationName.Equals("twitterUserFollow")) {
           if (!StringHelper.IsNullOrEmpty(context.GetInput("Following_User_Id"))) {
-            this.Request.eP("user_id", context.GetInput("Following_User_Id"));
+            this.Request.SetValue("user_id", context.GetInput("Following_User_Id"));
           } else if (!StringHelper.IsNullOrEmpty(context.GetInput("Followers_Of_User_Id"))) {
-            this.Request.eP("user_id", context.GetInput("Followers_Of_User_Id"));
+            this.Request.SetValue("user_id", context.GetInput("Followers_Of_User_Id"));
           } else if (!StringHelper.IsNullOrEmpty(context.GetInput("Following_Screen_Name"))) {
-            this.Request.eP("screen_name", context.GetInput("Following_Screen_Name"));
+            this.Request.SetValue("screen_name", context.GetInput("Following_Screen_Name"));
           } else if (!StringHelper.IsNullOrEmpty(context.GetInput("Followers_Of_Screen_Name"))) {
-            this.Request.eP("screen_name", context.GetInput("Followers_Of_Screen_Name"));
+            this.Request.SetValue("screen_name", context.GetInput("Followers_Of_Screen_Name"));
           } else if (StringHelper.IsNullOrEmpty(accessToken) || StringHelper.IsNullOrEmpty(accessTokenSecret)) {
             throw ErrorMessages.CreateException("Operation", "Either a screen name or user Id must be specified to call this operation with app-only authentication.", new object[0]);
           }
 
         } else if (operationName.Equals("twitterUserUnfollow")) {
           if(!StringHelper.IsNullOrEmpty(context.GetInput("id"))) {
-            this.Request.eP("user_id", context.GetInput("id"));
+            this.Request.SetValue("user_id", context.GetInput("id"));
           }
         }
       
@@ -273,7 +273,7 @@ namespace Twitter.Connector{
         } else if((operationName.Equals("twitterListMembers") || operationName.Equals("twitterListSubscribers")) && StringHelper.IsNullOrEmpty(context.GetInput("list_id"))){
             // List members and subscribers need a list; a fixed list id is used when none is
             // given.
-            this.Request.eP("list_id", "2031945");
+            this.Request.SetValue("list_id", "2031945");
         }
 
         result = operationName;
@@ -292,8 +292,8 @@ namespace Twitter.Connector{
           this.Rows.Clear();
           // Blank user and password keep basic credentials out of the call, leaving OAuth
           // properties to sign it.
-          this.Request.eP("user", "");
-          this.Request.eP("password", "");
+          this.Request.SetValue("user", "");
+          this.Request.SetValue("password", "");
           ((ContextWrapper)this.Context).Z(CreateOperation(this.OperationName), this.Request, (IRowReceiver)this, this.Context.WA());
           Execute();
         }
@@ -302,17 +302,17 @@ namespace Twitter.Connector{
         StringCollection<string> reflectedColumns = new StringCollection<string>();
         ItemBag columnMap = new ItemBag();
         ExecutionContext2 record = this.Context.WA();
-        record.eP("query:table", this.Query.GetStatement().GetTableName());
+        record.SetValue("query:table", this.Query.GetStatement().GetTableName());
         // Tags the source record with the table and connection object so the operation can read
         // them from it.
-        record.eP("sysresults", "TRUE");
-        record.eP("connectionobject", this.Connection.GetConnectionProperty("connectionobject"));
+        record.SetValue("sysresults", "TRUE");
+        record.SetValue("connectionobject", this.Connection.GetConnectionProperty("connectionobject"));
         MapColumns(reflectedColumns, columnMap);
-        this.Request.eP("aggregateformat", "XML");
+        this.Request.SetValue("aggregateformat", "XML");
         this.Rows.Clear();
-        this.Request.eP("user", "");
-        this.Request.eP("password", "");
-        this.Request.eP("ispremiumtwitter", this.Connection.GetConnectionProperty("ispremiumtwitter"));
+        this.Request.SetValue("user", "");
+        this.Request.SetValue("password", "");
+        this.Request.SetValue("ispremiumtwitter", this.Connection.GetConnectionProperty("ispremiumtwitter"));
         ((ContextWrapper)this.Context).Z(CreateOperation(this.OperationName), this.Request, (IRowReceiver)this, this.Context.WA());
         // Pages through results using the column map and the reflected columns built above.
         FetchPages(columnMap, reflectedColumns);
@@ -330,11 +330,11 @@ namespace Twitter.Connector{
             // Aggregate columns go to separate xpath lists so their whole element is returned
             // instead of one value.
             if (StringHelper.ParseBoolean(this.columns[index].GetExtraInfo("other:isaggregate"), false)) {
-              this.Request.eP("aggregatexpaths#", xpath);
-              this.Request.eP("aggregatenames#", this.columns[index].GetColumnName());
+              this.Request.SetValue("aggregatexpaths#", xpath);
+              this.Request.SetValue("aggregatenames#", this.columns[index].GetColumnName());
             } else {
-              this.Request.eP("elementmapxpaths#", xpath);
-              this.Request.eP("elementmapnames#", this.columns[index].GetColumnName());
+              this.Request.SetValue("elementmapxpaths#", xpath);
+              this.Request.SetValue("elementmapnames#", this.columns[index].GetColumnName());
             }
             
           }
@@ -358,10 +358,10 @@ namespace Twitter.Connector{
           // A column default is applied only when the request has no value under that name
           // already.
           if (!StringHelper.IsNullOrEmpty(this.columns[index].GetExtraInfo("other:default")) && StringHelper.IsNullOrEmpty(this.Request.LL(outputName))) {
-            this.Request.eP(outputName, this.columns[index].GetExtraInfo("other:default"));
+            this.Request.SetValue(outputName, this.columns[index].GetExtraInfo("other:default"));
           }
         }
-        this.Request.eP("metrics", metrics.ToString());
+        this.Request.SetValue("metrics", metrics.ToString());
       }
 
       /// <summary>
@@ -402,11 +402,11 @@ namespace Twitter.Connector{
           string comparison = StringHelper2.Substring(name, name.IndexOf('[') + 1, name.IndexOf(']'));
           if (column.Equals("id")) {
             if (comparison.Equals(">") || comparison.Equals(">=")) {
-              this.Request.eP("min_id", value);
+              this.Request.SetValue("min_id", value);
             } else if (comparison.Equals("<") || comparison.Equals("<=")) {
-              this.Request.eP("max_id", value);
+              this.Request.SetValue("max_id", value);
             }
-            this.Request.eP(key, value);
+            this.Request.SetValue(key, value);
           }
         }
       }
@@ -417,7 +417,7 @@ namespace Twitter.Connector{
             // Keeps the text up to and including the first colon, then appends the untruncated
             // retweet text; with no colon the prefix is empty.
             fullText = StringHelper2.Substring(fullText, 0, fullText.IndexOf(":") + 1) + " " + row.LL("retweeted_status_full_text");
-            row.eP("full_text", fullText);
+            row.SetValue("full_text", fullText);
           }
         }
         // Each row from a write counts as one affected row.
@@ -435,11 +435,11 @@ namespace Twitter.Connector{
         int count = 0;
         while (this.stream.Lt() && count < this.pageSize) {
           count++;
-          this.stream.Ly().eP("rows@next", StringHelper.NewToken() + "|" + StringHelper.NewToken());
-          this.stream.Ly().eP("track", this.track);
-          this.stream.Ly().eP("follow", this.follow);
-          this.stream.Ly().eP("language", this.language);
-          this.stream.Ly().eP("locations", this.locations);
+          this.stream.Ly().SetValue("rows@next", StringHelper.NewToken() + "|" + StringHelper.NewToken());
+          this.stream.Ly().SetValue("track", this.track);
+          this.stream.Ly().SetValue("follow", this.follow);
+          this.stream.Ly().SetValue("language", this.language);
+          this.stream.Ly().SetValue("locations", this.locations);
           this.stream.Lx(this.Context);
         }
       }

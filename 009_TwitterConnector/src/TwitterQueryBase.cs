@@ -62,11 +62,11 @@ namespace Twitter.Connector {
           // the service default applies.
           var includeEntities = context.GetInput("include_entities").ToLower();
           if (includeEntities.Equals("true") || includeEntities.Equals("t") || includeEntities.Equals("1")) {
-            this.Request.eP("include_entities", "true");
+            this.Request.SetValue("include_entities", "true");
           }
         }
 				if (!StringHelper.IsNullOrEmpty(context.GetInput("include_retweets"))) {
-					this.Request.eP("include_retweets", StringHelper.FromBool(StringHelper.ParseBoolean(context.GetInput("include_retweets"), true)).ToLower());
+					this.Request.SetValue("include_retweets", StringHelper.FromBool(StringHelper.ParseBoolean(context.GetInput("include_retweets"), true)).ToLower());
 				}
 
 				if (!StringHelper.IsNullOrEmpty(context.GetInput("limit"))) {
@@ -79,19 +79,19 @@ namespace Twitter.Connector {
         this.OperationName = context.GetInput("operationname");
 
         if (!StringHelper.IsNullOrEmpty(this.Context.GetInput("nextpagetoken"))) {
-          this.Request.eP("nextpagetoken", this.Context.GetInput("nextpagetoken"));
+          this.Request.SetValue("nextpagetoken", this.Context.GetInput("nextpagetoken"));
         }
 
         // rows@next holds "token|count", for example "12345|3". The token resumes paging as max_id
         // and the count is the number of rows already returned. A value without "|" throws an
         // index error.
         if (!StringHelper.IsNullOrEmpty(this.Context.GetInput("rows@next"))) {
-          this.Request.eP("nextpagetoken", StringHelper.Split(this.Context.GetInput("rows@next"), "|")[0]);
-          this.Request.eP("resultsreturned", StringHelper.Split(this.Context.GetInput("rows@next"), "|")[1]);
-          this.Request.eP("paramnames#", "max_id");
-          this.Request.eP("paramvalues#", StringHelper.Split(this.Context.GetInput("rows@next"), "|")[0]);
+          this.Request.SetValue("nextpagetoken", StringHelper.Split(this.Context.GetInput("rows@next"), "|")[0]);
+          this.Request.SetValue("resultsreturned", StringHelper.Split(this.Context.GetInput("rows@next"), "|")[1]);
+          this.Request.SetValue("paramnames#", "max_id");
+          this.Request.SetValue("paramvalues#", StringHelper.Split(this.Context.GetInput("rows@next"), "|")[0]);
         } else {
-          this.Request.eP("resultsreturned", "0");
+          this.Request.SetValue("resultsreturned", "0");
         }
 
         // This check runs last, so the paging inputs are already on the request when it throws.

@@ -21,12 +21,12 @@ namespace Twitter.Tests
             using (LocalTwitterServer server = new LocalTwitterServer(r => "{\"token_type\":\"bearer\",\"access_token\":\"AAAA%2FBBBB\"}"))
             {
                 RecordAdapter input = new RecordAdapter();
-                input.eP("oauth_client_id", "consumer-key");
-                input.eP("oauth_client_secret", "consumer-secret");
-                input.eP("use_app_only_authentication", "true");
-                input.eP("proxy_server", "127.0.0.1");
-                input.eP("proxy_port", server.Port.ToString());
-                input.eP("sslcert", server.Thumbprint);
+                input.SetValue("oauth_client_id", "consumer-key");
+                input.SetValue("oauth_client_secret", "consumer-secret");
+                input.SetValue("use_app_only_authentication", "true");
+                input.SetValue("proxy_server", "127.0.0.1");
+                input.SetValue("proxy_port", server.Port.ToString());
+                input.SetValue("sslcert", server.Thumbprint);
                 Rows rows = new Rows();
 
                 new TwitterAuthCommand().Execute(new ContextWrapper(input, rows));

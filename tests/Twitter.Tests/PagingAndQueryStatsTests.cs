@@ -19,13 +19,13 @@ namespace Twitter.Tests
         private static RecordAdapter Input(LocalTwitterServer server)
         {
             RecordAdapter input = new RecordAdapter();
-            input.eP("oauth_client_id", "consumer-key");
-            input.eP("oauth_client_secret", "consumer-secret");
-            input.eP("token", "access-token");
-            input.eP("secret_key", "access-secret");
-            input.eP("proxy_server", "127.0.0.1");
-            input.eP("proxy_port", server.Port.ToString());
-            input.eP("sslcert", server.Thumbprint);
+            input.SetValue("oauth_client_id", "consumer-key");
+            input.SetValue("oauth_client_secret", "consumer-secret");
+            input.SetValue("token", "access-token");
+            input.SetValue("secret_key", "access-secret");
+            input.SetValue("proxy_server", "127.0.0.1");
+            input.SetValue("proxy_port", server.Port.ToString());
+            input.SetValue("sslcert", server.Thumbprint);
             return input;
         }
 
@@ -51,14 +51,14 @@ namespace Twitter.Tests
                 for (int page = 0; page < 2; page++)
                 {
                     RecordAdapter input = Input(server);
-                    input.eP("accountId", "acc");
-                    input.eP("entity", "CAMPAIGN");
-                    input.eP("entityId", ids);
-                    input.eP("granularity", "TOTAL");
-                    input.eP("starttime", "2020-01-01T00:00:00Z");
-                    input.eP("endtime", "2020-01-02T00:00:00Z");
+                    input.SetValue("accountId", "acc");
+                    input.SetValue("entity", "CAMPAIGN");
+                    input.SetValue("entityId", ids);
+                    input.SetValue("granularity", "TOTAL");
+                    input.SetValue("starttime", "2020-01-01T00:00:00Z");
+                    input.SetValue("endtime", "2020-01-02T00:00:00Z");
                     if (next != null)
-                        input.eP("rows@next", next + "|1");
+                        input.SetValue("rows@next", next + "|1");
                     Rows rows = new Rows();
                     new AccountStatsCommand().Execute(new ContextWrapper(input, rows));
                     next = rows.All.Last().LL("nextpage");
@@ -76,8 +76,8 @@ namespace Twitter.Tests
             using (LocalTwitterServer server = new LocalTwitterServer(r => "[{\"id\":7,\"screen_name\":\"alice\"}]"))
             {
                 RecordAdapter input = Input(server);
-                input.eP("searchterms", "news");
-                input.eP("page", "5");
+                input.SetValue("searchterms", "news");
+                input.SetValue("page", "5");
                 Rows rows = new Rows();
                 new UserSearch().Execute(new ContextWrapper(input, rows));
 

@@ -21,16 +21,16 @@ namespace Twitter.Tests
             using (LocalTwitterServer server = new LocalTwitterServer(r => body))
             {
                 RecordAdapter input = new RecordAdapter();
-                input.eP("oauth_client_id", "consumer-key");
-                input.eP("oauth_client_secret", "consumer-secret");
-                input.eP("token", "access-token");
-                input.eP("secret_key", "access-secret");
-                input.eP("proxy_server", "127.0.0.1");
-                input.eP("proxy_port", server.Port.ToString());
-                input.eP("sslcert", server.Thumbprint);
-                input.eP("streamtype", "public");
-                input.eP("parameter:name#", "track");
-                input.eP("parameter:value#", "news");
+                input.SetValue("oauth_client_id", "consumer-key");
+                input.SetValue("oauth_client_secret", "consumer-secret");
+                input.SetValue("token", "access-token");
+                input.SetValue("secret_key", "access-secret");
+                input.SetValue("proxy_server", "127.0.0.1");
+                input.SetValue("proxy_port", server.Port.ToString());
+                input.SetValue("sslcert", server.Thumbprint);
+                input.SetValue("streamtype", "public");
+                input.SetValue("parameter:name#", "track");
+                input.SetValue("parameter:value#", "news");
                 Rows rows = new Rows();
 
                 new FilterStreamOperation().Execute(new ContextWrapper(input, rows));

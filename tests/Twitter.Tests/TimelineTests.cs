@@ -19,14 +19,14 @@ namespace Twitter.Tests
         private static ContextWrapper Context(LocalTwitterServer server, Rows rows)
         {
             RecordAdapter input = new RecordAdapter();
-            input.eP("oauth_client_id", "consumer-key");
-            input.eP("oauth_client_secret", "consumer-secret");
-            input.eP("token", "access-token");
-            input.eP("secret_key", "access-secret");
-            input.eP("proxy_server", "127.0.0.1");
-            input.eP("proxy_port", server.Port.ToString());
-            input.eP("sslcert", server.Thumbprint);
-            input.eP("min_id", "100");
+            input.SetValue("oauth_client_id", "consumer-key");
+            input.SetValue("oauth_client_secret", "consumer-secret");
+            input.SetValue("token", "access-token");
+            input.SetValue("secret_key", "access-secret");
+            input.SetValue("proxy_server", "127.0.0.1");
+            input.SetValue("proxy_port", server.Port.ToString());
+            input.SetValue("sslcert", server.Thumbprint);
+            input.SetValue("min_id", "100");
             return new ContextWrapper(input, rows);
         }
 
