@@ -65,16 +65,16 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
       if (accounts.Length == 0)
       	throw ErrorMessages.CreateException("500","You must specify the AccountID connection property.", new object[0]);
       if (StringHelper.IsNullOrEmpty(accountId))
-        accountId = accounts[0].LL("id");
+        accountId = accounts[0].GetValue("id");
       // HOUR granularity never needs a timezone, so an empty string is returned for it. With
       // several accounts and no id match, the result is also empty.
       if (!StringHelper.EqualsIgnoreCase(granularity,"HOUR"))
         if (accounts.Length == 1)
-          return accounts[0].LL("timezone");
+          return accounts[0].GetValue("timezone");
         else
           for (int i = 0; i < accounts.Length; i++) 
-            if (!StringHelper.IsNullOrEmpty(accounts[i].LL("id")) && accounts[i].LL("id").Equals(accountId)) 
-              return accounts[i].LL("timezone");
+            if (!StringHelper.IsNullOrEmpty(accounts[i].GetValue("id")) && accounts[i].GetValue("id").Equals(accountId)) 
+              return accounts[i].GetValue("timezone");
       return "";
     }
 
@@ -157,7 +157,7 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
           {
           if(!StringHelper.EqualsIgnoreCase(names[n],"json:repeatelementorder"))
             {
-            Connection.yL(names[n],row.LL(names[n]));
+            Connection.yL(names[n],row.GetValue(names[n]));
             }
           }
         // Only the last row carries the overflow ids, so the caller can request the remaining
@@ -264,8 +264,8 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
     /// </summary>
     public void SetNextPage(IOperationContext context)
       {
-      string start = context.Wn().LL("start_time");
-      string end = context.Wn().LL("end_time");
+      string start = context.Wn().GetValue("start_time");
+      string end = context.Wn().GetValue("end_time");
       if(!StringHelper.EqualsIgnoreCase(granularity,"TOTAL"))
         {
         ExecutionContext2 current = context.Wn();
@@ -274,10 +274,10 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
         for(int i = 0; i < names.Length; i++)
           {
           string name = names[i];
-          string raw = current.LL(name);
+          string raw = current.GetValue(name);
           if(!StringHelper.IsNullOrEmpty(raw))
             {
-            string[] parts = StringHelper.Split(current.LL(name),",");
+            string[] parts = StringHelper.Split(current.GetValue(name),",");
             values.Add(name,parts);
             current.LH(name);
             // rowCount is set from the first non-empty metric on the first record and then kept
@@ -289,7 +289,7 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
               }
             }
           }
-        string id = current.LL("id");
+        string id = current.GetValue("id");
         for(int index = 0; index < rowCount; index++)
           {
           names = metrics;

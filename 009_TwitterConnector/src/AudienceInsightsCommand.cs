@@ -87,10 +87,10 @@ internal class AudienceInsightsCommand: TwitterConnectorBase, ICommand, IResumab
       ExecutionContext2 row = context.WA();
       StringHelper.CopyValues(context.Wn(),row,true);
       context.WZ("*");
-      string category = row.LL("repeatelementname");
-      string typeName = row.LL("results_name");
-      string percentage = row.LL("results_percentage");
-      string typeValue = row.LL("results_value");
+      string category = row.GetValue("repeatelementname");
+      string typeName = row.GetValue("results_name");
+      string percentage = row.GetValue("results_percentage");
+      string typeValue = row.GetValue("results_value");
       // The first result has no index suffix and later ones use results_1_, results_2_, and so on.
       // The loop stops at the first entry that is missing a name or a percentage. TypeValue is
       // taken only from the first entry.
@@ -103,8 +103,8 @@ internal class AudienceInsightsCommand: TwitterConnectorBase, ICommand, IResumab
         context.yL("Percentage",percentage);
         context.yL("TypeValue",typeValue);
         context.Ws();
-        typeName = row.LL("results_" + index + "_name");
-        percentage = row.LL("results_" + index + "_percentage");
+        typeName = row.GetValue("results_" + index + "_name");
+        percentage = row.GetValue("results_" + index + "_percentage");
         }
       }
 

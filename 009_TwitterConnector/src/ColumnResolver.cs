@@ -118,7 +118,7 @@ namespace Twitter.Connector
             foreach (string[] s in RequestSettings)
             {
                 string value = connection.GetConnectionProperty(s[0]);
-                if (!StringHelper.IsNullOrEmpty(value) && StringHelper.IsNullOrEmpty(request.LL(s[1])))
+                if (!StringHelper.IsNullOrEmpty(value) && StringHelper.IsNullOrEmpty(request.GetValue(s[1])))
                     request.SetValue(s[1], value);
             }
         }

@@ -236,7 +236,7 @@ namespace Twitter.Connector
 				executionContext.SetValue("searchterms", connection.GetConnectionProperty("searchterms"));
 			}
 			// The key changes case here: accountid is read and AccountId is written.
-			flag = !StringHelper.IsNullOrEmpty(executionContext.LL("accountid")) || StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("accountid"));
+			flag = !StringHelper.IsNullOrEmpty(executionContext.GetValue("accountid")) || StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("accountid"));
 			if (!flag)
 			{
 				executionContext.SetValue("AccountId", connection.GetConnectionProperty("accountid"));

@@ -84,7 +84,7 @@ namespace Twitter.Connector
                 if (step.Groups[1].Value == "set" && a.TryGetValue("attr", out value))
                 {
                     string name = value.StartsWith("_input.") ? value.Substring(7) : value;
-                    if (StringHelper.IsNullOrEmpty(input.LL(name)) || !value.StartsWith("_input."))
+                    if (StringHelper.IsNullOrEmpty(input.GetValue(name)) || !value.StartsWith("_input."))
                         input.SetValue(name, a.TryGetValue("value", out value) ? value : "");
                 }
                 else if (step.Groups[1].Value == "throw")
@@ -233,7 +233,7 @@ namespace Twitter.Connector
             string name = columns[colIndex].GetColumnName();
             if (row.LF(name) == 0)
                 return null;
-            string text = row.LL(name);
+            string text = row.GetValue(name);
             try
             {
                 switch (dataType)

@@ -323,7 +323,7 @@ namespace Twitter.Connector {
                     // metadata but never get their Value filled in. Other properties get the
                     // current value only when the connection lists them.
                     for (int i = 0; i < vals.i(); i++) {
-                        var name = StringHelper.ToLower(vals.q(i).LL("PropertyName"));
+                        var name = StringHelper.ToLower(vals.q(i).GetValue("PropertyName"));
                         // strip RTK or oauth values
                         if (StringHelper2.EqualsIgnoreCase(name, "RTK") || StringHelper2.EqualsIgnoreCase(name, "OAuthClientId") || StringHelper2.EqualsIgnoreCase(name, "OAuthClientSecret")) {
                             continue;
@@ -533,15 +533,15 @@ namespace Twitter.Connector {
                 if (rows != null) {
                     foreach (ExecutionContext2 row in rows) {
                         ExecutionContext2 col = MetadataRows.NewRow();
-                        col.SetValue("Id", row.LL(StringHelper.IsNullOrEmpty(key) ? "Id" : key));
+                        col.SetValue("Id", row.GetValue(StringHelper.IsNullOrEmpty(key) ? "Id" : key));
                         col.SetValue("Batch", batch);
                         col.SetValue("Operation", operation);
                         // Message is set only for failed rows that have an error text. Code 404
                         // with text "Not found" gives "404:Not found". A text with no code gives
                         // just "FAILED".
-                        if (!StringHelper.ParseBoolean(row.LL("Success"), false)) {
-                            string errstr = row.LL("ErrorMessage");
-                            string errcode = row.LL("ErrorStatusCode");
+                        if (!StringHelper.ParseBoolean(row.GetValue("Success"), false)) {
+                            string errstr = row.GetValue("ErrorMessage");
+                            string errcode = row.GetValue("ErrorStatusCode");
                             if (!StringHelper.IsNullOrEmpty(errstr)) {
                                 string msg = StringHelper.IsNullOrEmpty(errcode) ? "FAILED" : errcode + ":" + errstr;
                                 col.SetValue("Message", msg);
@@ -1692,7 +1692,7 @@ namespace Twitter.Connector {
         private static IResultSink<ExecutionContext2> FilterRows(string columnName, string op, string value, IResultSink<ExecutionContext2> rows) {
             var ret = new IResultSink<ExecutionContext2>();
             foreach (ExecutionContext2 row in rows) {
-                string cell = row.LL(columnName);
+                string cell = row.GetValue(columnName);
                 if (cell == null) {
                     continue;
                 }

@@ -17,26 +17,26 @@ namespace Twitter.Connector {
       ConnectionHelper.ApplyConnectionSettings(context, this.Request);
 
       //normalize the callback url
-      if (!(StringHelper.IsNullOrEmpty(this.Request.LL("callbackurl")) || "https://oauth.evdefen.com/oauth/".Equals(this.Request.LL("callbackurl"))
-        || StringHelper.IsNullOrEmpty(this.Request.LL("state")) || this.Request.LL("callbackurl").IndexOf('?') != -1)) {
-        String curl = this.Request.LL("callbackurl");
+      if (!(StringHelper.IsNullOrEmpty(this.Request.GetValue("callbackurl")) || "https://oauth.evdefen.com/oauth/".Equals(this.Request.GetValue("callbackurl"))
+        || StringHelper.IsNullOrEmpty(this.Request.GetValue("state")) || this.Request.GetValue("callbackurl").IndexOf('?') != -1)) {
+        String curl = this.Request.GetValue("callbackurl");
         if (!curl.EndsWith("/"))
           curl += "/";
-        this.Request.SetValue("callbackurl", curl + "?state=" + this.Request.LL("state"));
+        this.Request.SetValue("callbackurl", curl + "?state=" + this.Request.GetValue("state"));
         this.Request.SetValue("state", null);
       }
 
       //if it already has a token, skip the auth provider and assume it knows what it's doing
-      if (!StringHelper.IsNullOrEmpty(this.Request.LL("token"))) {
-        context.yL("secret_key", this.Request.LL("secret_key"));
-        context.yL("access_token", this.Request.LL("token"));
+      if (!StringHelper.IsNullOrEmpty(this.Request.GetValue("token"))) {
+        context.yL("secret_key", this.Request.GetValue("secret_key"));
+        context.yL("access_token", this.Request.GetValue("token"));
         context.Ws();
       } else {
         try {
           // The auth command reads token and secret_key, so the authtoken and authkey inputs are
           // copied onto those names first.
-          this.Request.SetValue("token", this.Request.LL("authtoken"));
-          this.Request.SetValue("secret_key", this.Request.LL("authkey"));
+          this.Request.SetValue("token", this.Request.GetValue("authtoken"));
+          this.Request.SetValue("secret_key", this.Request.GetValue("authkey"));
           context.IR(new TwitterAuthCommand(), this.Request, this);
         } catch (System.Exception ex) {
           throw new ApiException(ex);

@@ -206,8 +206,8 @@ namespace Twitter.Connector
             return rows.ToArray();
         }
 
-        public string GetInput(string name) { return input.LL(name); }
-        public string Get(string name) { return input.LL(name); }
+        public string GetInput(string name) { return input.GetValue(name); }
+        public string Get(string name) { return input.GetValue(name); }
         public string Get(string name, int index) { return input.eD(name, index) ?? ""; }
         public int WO(string name) { return input.LF(name); }
         public int Count(string name) { return input.LF(name); }

@@ -89,7 +89,7 @@ namespace Twitter.Connector
         /// <summary>Orders the rows by their connection-string key.</summary>
         public void U()
         {
-            rows.Sort((a, b) => string.Compare(a.LL("PropertyName"), b.LL("PropertyName"), StringComparison.OrdinalIgnoreCase));
+            rows.Sort((a, b) => string.Compare(a.GetValue("PropertyName"), b.GetValue("PropertyName"), StringComparison.OrdinalIgnoreCase));
         }
 
         /// <summary>The rows.</summary>

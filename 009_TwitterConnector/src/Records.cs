@@ -113,17 +113,12 @@ namespace Twitter.Connector
     internal class ExecutionContext2 : Item
     {
         /// <summary>The first value under name, or "".</summary>
-        public string LL(string name)
+        public string GetValue(string name)
         {
             return h(name);
         }
 
         public string Get(string name)
-        {
-            return h(name);
-        }
-
-        public string GetValue(string name)
         {
             return h(name);
         }

@@ -31,8 +31,8 @@ namespace Twitter.Connector
 				{
           for (int index = 0; index < e.Length; ++index)
           {
-						string str1 = a.LL(e[index]);
-						string str2 = c.LL(e[index]);
+						string str1 = a.GetValue(e[index]);
+						string str2 = c.GetValue(e[index]);
 						num1 = str1.CompareTo(str2);
 						if (num1 != 0)
               break;
@@ -50,7 +50,7 @@ namespace Twitter.Connector
     {
       try
       {
-        return a.LL("ColumnName");
+        return a.GetValue("ColumnName");
       }
       catch (ConnectorException)
       {

@@ -56,9 +56,9 @@ internal class SendDirectMessageCommand: TwitterConnectorBase, ICommand
       if(!StringHelper.IsNullOrEmpty(Connection.GetInput("MediaFilePath")))
         {
         ExecutionContext2[] uploads = Connection.Ie(new MediaUploadEndpoint(),Connection.Wu(),null);
-        if(!StringHelper.IsNullOrEmpty(uploads[0].LL("MediaId")))
+        if(!StringHelper.IsNullOrEmpty(uploads[0].GetValue("MediaId")))
           {
-          mediaId = uploads[0].LL("MediaId");
+          mediaId = uploads[0].GetValue("MediaId");
           }
         }
       else if(!StringHelper.IsNullOrEmpty(Connection.GetInput("MediaId")))

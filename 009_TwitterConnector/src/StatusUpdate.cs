@@ -88,7 +88,7 @@ namespace Twitter.Connector {
                                 }
                                 // Ids are read from the first result row as MediaId#1 up to
                                 // MediaId#n, where n is that row's MediaId count.
-                                media_ids += dataArray[0].LL("MediaId#" + i);
+                                media_ids += dataArray[0].GetValue("MediaId#" + i);
                         }
                 }
                 else //Otherwise media is in CS2 and we use that

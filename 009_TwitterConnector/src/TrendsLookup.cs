@@ -128,18 +128,18 @@ namespace Twitter.Connector {
         {
           // Only the first lookup row is used; later rows are ignored once woeid is set.
           if (StringHelper.IsNullOrEmpty(this.woeid)) {//If we have no woeid go close the closest column and get it from the closest table
-            this.country = output.Wn().LL("country");
-            this.countryCode = output.Wn().LL("countrycode");
-            this.woeid = output.Wn().LL("woeid");
+            this.country = output.Wn().GetValue("country");
+            this.countryCode = output.Wn().GetValue("countrycode");
+            this.woeid = output.Wn().GetValue("woeid");
              }
         }else if (which == WHICH_TREND)
         {
                     totalNumber++;
                     // Id is the date plus the running count, e.g. "<date> | 3" for the third
                     // trend.
-                    output.yL("id", output.Wn().LL("date") + " | " + totalNumber);
-                    Connection.yL("search_terms", output.Wn().LL("query"));
-                    Connection.yL("topic", output.Wn().LL("name"));
+                    output.yL("id", output.Wn().GetValue("date") + " | " + totalNumber);
+                    Connection.yL("search_terms", output.Wn().GetValue("query"));
+                    Connection.yL("topic", output.Wn().GetValue("name"));
                     Connection.yL("country", this.country);
                     Connection.yL("countryCode", this.countryCode);
                     Connection.yL("latitude", this.latitude);

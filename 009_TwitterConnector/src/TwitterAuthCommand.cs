@@ -65,11 +65,11 @@ internal class TwitterAuthCommand : ICommand
                             {
                                 XmlReader xmlReader = new XmlReader(context);
                                 xmlReader.E(connector.Status(), "/errors");
-                                throw new ConnectorException(xmlReader.U().Get(0).LL("error@code"), xmlReader.U().Get(0).LL("error"));
+                                throw new ConnectorException(xmlReader.U().Get(0).GetValue("error@code"), xmlReader.U().Get(0).GetValue("error"));
                             }
                             JsonReader jsonReader = new JsonReader(context);
                             jsonReader.E(connector.Status(), "/errors");
-                            throw new ConnectorException(jsonReader.l().Get(0).LL("code"), jsonReader.l().Get(0).LL("message"));
+                            throw new ConnectorException(jsonReader.l().Get(0).GetValue("code"), jsonReader.l().Get(0).GetValue("message"));
                         }
                     }
                     else

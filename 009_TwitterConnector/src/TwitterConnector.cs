@@ -168,14 +168,14 @@ namespace Twitter.Connector
             HttpWebRequest request = (HttpWebRequest)WebRequest.Create(target);
             request.Method = method;
             request.UserAgent = "TwitterConnector";
-            int timeout = StringHelper.ToInt(settings.LL("timeout"), 60);
+            int timeout = StringHelper.ToInt(settings.GetValue("timeout"), 60);
             request.Timeout = request.ReadWriteTimeout = timeout > 0 ? timeout * 1000 : System.Threading.Timeout.Infinite;
             ApplyProxy(request, settings);
             ApplyServerCertificate(request, settings);
 
-            if (!StringHelper.IsNullOrEmpty(settings.LL("authorization")))
-                request.Headers["Authorization"] = settings.LL("authorization");
-            else if (StringHelper.ParseBoolean(settings.LL("use_app_only_authentication"), false))
+            if (!StringHelper.IsNullOrEmpty(settings.GetValue("authorization")))
+                request.Headers["Authorization"] = settings.GetValue("authorization");
+            else if (StringHelper.ParseBoolean(settings.GetValue("use_app_only_authentication"), false))
                 request.Headers["Authorization"] = "Bearer " + Callback();
             else if (!StringHelper.IsNullOrEmpty(ConsumerKey()))
                 request.Headers["Authorization"] = SignatureHeader(method, url, parameters, inQuery || body == null);
@@ -374,22 +374,22 @@ namespace Twitter.Connector
         /// <summary>proxy_server/proxy_port/proxy_user/proxy_password, or the system proxy with proxy_auto.</summary>
         private static void ApplyProxy(HttpWebRequest request, ExecutionContext2 settings)
         {
-            if (StringHelper.ParseBoolean(settings.LL("proxy_auto"), false))
+            if (StringHelper.ParseBoolean(settings.GetValue("proxy_auto"), false))
             {
                 request.Proxy = WebRequest.GetSystemWebProxy();
                 return;
             }
-            string server = settings.LL("proxy_server");
+            string server = settings.GetValue("proxy_server");
             if (StringHelper.IsNullOrEmpty(server))
             {
                 request.Proxy = null;
                 return;
             }
-            int port = StringHelper.ToInt(settings.LL("proxy_port"), 80);
+            int port = StringHelper.ToInt(settings.GetValue("proxy_port"), 80);
             WebProxy proxy = new WebProxy(server, port);
             proxy.BypassProxyOnLocal = false;
-            if (!StringHelper.IsNullOrEmpty(settings.LL("proxy_user")))
-                proxy.Credentials = new NetworkCredential(settings.LL("proxy_user"), settings.LL("proxy_password"));
+            if (!StringHelper.IsNullOrEmpty(settings.GetValue("proxy_user")))
+                proxy.Credentials = new NetworkCredential(settings.GetValue("proxy_user"), settings.GetValue("proxy_password"));
             request.Proxy = proxy;
         }
 
@@ -399,7 +399,7 @@ namespace Twitter.Connector
         /// </summary>
         private static void ApplyServerCertificate(HttpWebRequest request, ExecutionContext2 settings)
         {
-            string expected = settings.LL("sslcert");
+            string expected = settings.GetValue("sslcert");
             if (StringHelper.IsNullOrEmpty(expected) || expected.Equals("TRUSTED", StringComparison.OrdinalIgnoreCase))
                 return;
             request.ServerCertificateValidationCallback = delegate (object sender, X509Certificate certificate, X509Chain chain, SslPolicyErrors errors)

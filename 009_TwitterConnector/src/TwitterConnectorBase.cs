@@ -327,10 +327,10 @@ namespace Twitter.Connector
 				VerifyResponse(source, response);
 			}
 			else {
-				flag = StringHelper.IsNullOrEmpty(reader.l().Get(0).LL("errors_message"));
+				flag = StringHelper.IsNullOrEmpty(reader.l().Get(0).GetValue("errors_message"));
 				
 				if(!flag) {
-				   throw new ConnectorException("500", reader.l().Get(0).LL("errors_message"));
+				   throw new ConnectorException("500", reader.l().Get(0).GetValue("errors_message"));
 				}
 			}
 		}
@@ -365,7 +365,7 @@ namespace Twitter.Connector
 					}
 
 					ExecutionContext2 first = accounts[0];
-					string id = first.LL("id");
+					string id = first.GetValue("id");
 					
 					// Cached so later calls on the same connection skip the accounts request.
 					store.IH("accountId", new ValueHolder(id));

@@ -87,12 +87,12 @@ namespace Twitter.Connector{
       /// one, and pulls up to pageSize rows from it.
       /// </summary>
       private void StartStreaming() {
-        streamTimeout = StringHelper.ToInt(this.Request.LL("streamtimeout"), 0);
-        this.pageSize = StringHelper.ToInt(this.Request.LL("streampagesize"), 50);
-        this.follow = StringHelper.IfEmpty(this.Request.LL("Follow"), (string)null);
-        this.track = StringHelper.IfEmpty(this.Request.LL("Track"), (string)null);
-        this.language = StringHelper.IfEmpty(this.Request.LL("Language"), (string)null);
-        this.locations = StringHelper.IfEmpty(this.Request.LL("Locations"), (string)null);
+        streamTimeout = StringHelper.ToInt(this.Request.GetValue("streamtimeout"), 0);
+        this.pageSize = StringHelper.ToInt(this.Request.GetValue("streampagesize"), 50);
+        this.follow = StringHelper.IfEmpty(this.Request.GetValue("Follow"), (string)null);
+        this.track = StringHelper.IfEmpty(this.Request.GetValue("Track"), (string)null);
+        this.language = StringHelper.IfEmpty(this.Request.GetValue("Language"), (string)null);
+        this.locations = StringHelper.IfEmpty(this.Request.GetValue("Locations"), (string)null);
         MapColumns(new StringCollection<string>(), new ItemBag());
         this.Request.SetValue("timeout", "0");
         this.Request.SetValue("streamtype", "public");
@@ -110,7 +110,7 @@ namespace Twitter.Connector{
           StreamHolder holder = (StreamHolder)store.yL("iterator");
           // An existing stream with no rows@next token means the caller is not asking for the next
           // page, so nothing is polled.
-          if (holder != null && StringHelper.IsNullOrEmpty(Request.LL("rows@next"))) {
+          if (holder != null && StringHelper.IsNullOrEmpty(Request.GetValue("rows@next"))) {
             return;
           }
           if (holder != null) {
@@ -357,7 +357,7 @@ namespace Twitter.Connector{
           }
           // A column default is applied only when the request has no value under that name
           // already.
-          if (!StringHelper.IsNullOrEmpty(this.columns[index].GetExtraInfo("other:default")) && StringHelper.IsNullOrEmpty(this.Request.LL(outputName))) {
+          if (!StringHelper.IsNullOrEmpty(this.columns[index].GetExtraInfo("other:default")) && StringHelper.IsNullOrEmpty(this.Request.GetValue(outputName))) {
             this.Request.SetValue(outputName, this.columns[index].GetExtraInfo("other:default"));
           }
         }
@@ -412,11 +412,11 @@ namespace Twitter.Connector{
       }
       public void ReceiveRow(ExecutionContext2 row) {
         if (this.isHomeTimeline) {
-          if (!StringHelper.IsNullOrEmpty(row.LL("retweeted_status_full_text"))) {
-            string fullText = row.LL("full_text");
+          if (!StringHelper.IsNullOrEmpty(row.GetValue("retweeted_status_full_text"))) {
+            string fullText = row.GetValue("full_text");
             // Keeps the text up to and including the first colon, then appends the untruncated
             // retweet text; with no colon the prefix is empty.
-            fullText = StringHelper2.Substring(fullText, 0, fullText.IndexOf(":") + 1) + " " + row.LL("retweeted_status_full_text");
+            fullText = StringHelper2.Substring(fullText, 0, fullText.IndexOf(":") + 1) + " " + row.GetValue("retweeted_status_full_text");
             row.SetValue("full_text", fullText);
           }
         }

@@ -55,7 +55,7 @@ namespace Twitter.Connector {
         // are recognised.
         StringHelper.SetErrorPaths(this.Request, ErrorPaths.ErrorMessagePaths, ErrorPaths.ErrorCodePaths, ErrorPaths.DuplicateErrorCodePaths, ErrorPaths.UnavailableCodes, "EQUALS");
         ConnectionHelper.ApplyConnectionSettings(context, this.Request);
-        SqlOptions.SetEnhancedSqlSupport(StringHelper.ParseBoolean(this.Request.LL("SupportEnhancedSQL"), true));
+        SqlOptions.SetEnhancedSqlSupport(StringHelper.ParseBoolean(this.Request.GetValue("SupportEnhancedSQL"), true));
 
         if (!StringHelper.IsNullOrEmpty(context.GetInput("include_entities"))) {
           // Only "true", "t" or "1" (any case) turn entities on. Any other value sends nothing, so
@@ -192,7 +192,7 @@ namespace Twitter.Connector {
         ExecutionContext2 record = (ExecutionContext2) Rows.Get(rowIndex);
         string[] sourceKeys = this.SourceRecord.WZ();
         for (int keyIndex = 0; keyIndex < sourceKeys.Length; keyIndex++) {
-          this.Context.yL(sourceKeys[keyIndex], this.SourceRecord.LL(sourceKeys[keyIndex]));
+          this.Context.yL(sourceKeys[keyIndex], this.SourceRecord.GetValue(sourceKeys[keyIndex]));
         }
 
         string[] recordKeys = record.WZ();
@@ -200,7 +200,7 @@ namespace Twitter.Connector {
         // Premium connections page with the record's "next" value. Others use the "nextpage"
         // field.
         if (StringHelper.ParseBoolean(this.Connection.GetConnectionProperty("IsPremiumTwitter"), false)) {
-          nextPageIdOrCursor = record.LL("next");
+          nextPageIdOrCursor = record.GetValue("next");
         }
         else
         {

@@ -37,7 +37,7 @@ namespace Twitter.Tests
                 Assert.Equal("Basic " + Convert.ToBase64String(Encoding.UTF8.GetBytes("consumer-key:consumer-secret")), request.Headers["Authorization"]);
                 Assert.Equal("grant_type=client_credentials", request.Body);
                 // The client-credentials token is handed back URL-decoded.
-                Assert.Equal("AAAA/BBBB", rows.All.Single().LL("access_token"));
+                Assert.Equal("AAAA/BBBB", rows.All.Single().GetValue("access_token"));
             }
         }
 

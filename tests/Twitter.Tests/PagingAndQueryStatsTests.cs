@@ -61,7 +61,7 @@ namespace Twitter.Tests
                         input.SetValue("rows@next", next + "|1");
                     Rows rows = new Rows();
                     new AccountStatsCommand().Execute(new ContextWrapper(input, rows));
-                    next = rows.All.Last().LL("nextpage");
+                    next = rows.All.Last().GetValue("nextpage");
                 }
                 List<LocalTwitterServer.Request> statRequests = server.Requests.Where(r => r.Target.StartsWith("/6/stats/")).ToList();
                 Assert.Equal(2, statRequests.Count);
@@ -82,7 +82,7 @@ namespace Twitter.Tests
                 new UserSearch().Execute(new ContextWrapper(input, rows));
 
                 Assert.Equal("5", Query(server.Requests.Single(), "page"));
-                Assert.Equal("6", rows.All.Single().LL("nextpage"));
+                Assert.Equal("6", rows.All.Single().GetValue("nextpage"));
             }
         }
 

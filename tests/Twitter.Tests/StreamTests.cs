@@ -41,8 +41,8 @@ namespace Twitter.Tests
                 Assert.Equal("/1.1/statuses/filter.json", request.Target);
                 Assert.Equal("track=news", request.Body);
                 Assert.StartsWith("OAuth ", request.Headers["Authorization"]);
-                Assert.Equal(new[] { "7", "8" }, rows.All.Select(r => r.LL("id")).ToArray());
-                Assert.Equal("bob", rows.All[1].LL("user_screen_name"));
+                Assert.Equal(new[] { "7", "8" }, rows.All.Select(r => r.GetValue("id")).ToArray());
+                Assert.Equal("bob", rows.All[1].GetValue("user_screen_name"));
             }
         }
     }

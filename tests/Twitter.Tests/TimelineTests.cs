@@ -74,11 +74,11 @@ namespace Twitter.Tests
                 // Each status is a row; nested values are flattened and the next page token is the
                 // row's id less one.
                 Assert.Equal(2, rows.All.Count);
-                Assert.Equal("501", rows.All[0].LL("id"));
-                Assert.Equal("hello world", rows.All[0].LL("full_text"));
-                Assert.Equal("alice", rows.All[0].LL("user_screen_name"));
-                Assert.Equal("500", rows.All[0].LL("nextpage"));
-                Assert.Equal("bob", rows.All[1].LL("user_screen_name"));
+                Assert.Equal("501", rows.All[0].GetValue("id"));
+                Assert.Equal("hello world", rows.All[0].GetValue("full_text"));
+                Assert.Equal("alice", rows.All[0].GetValue("user_screen_name"));
+                Assert.Equal("500", rows.All[0].GetValue("nextpage"));
+                Assert.Equal("bob", rows.All[1].GetValue("user_screen_name"));
             }
         }
 
