@@ -100,11 +100,11 @@ namespace Twitter.Connector
                     if (node != null)
                         row.SetValue((string)aggregates.Get(p), "XML".Equals(aggregateFormat, StringComparison.OrdinalIgnoreCase) ? ToXml(Last(p), node) : ToJson(node));
                 }
-                row.X(pagingValues.i());
+                row.SetAttributes(pagingValues.i());
                 rows.Add(row);
                 if (emit && context != null)
                 {
-                    context.Wn().X(row.i());
+                    context.Wn().SetAttributes(row.i());
                     if (resumable != null)
                         resumable.SetNextPage(context);
                     else

@@ -48,7 +48,7 @@ namespace Twitter.Connector {
       for (int index = 0; index < Rows.Count(); index++) {
         Item source = (Item) this.Rows.Get(index);
         Item target = ((RecordAdapter)(object) this.Context.Wn()).B();                    //write a new one
-        target.X(source.i());
+        target.SetAttributes(source.i());
         this.Context.Ws();
       }
     }

@@ -162,7 +162,7 @@ namespace Twitter.Connector
             if (record == null && item != null)
             {
                 record = new RecordAdapter();
-                record.X(item.i());
+                record.SetAttributes(item.i());
             }
             return record;
         }
@@ -270,7 +270,7 @@ namespace Twitter.Connector
         {
             ContextWrapper child = Child(childInput, childReceiver);
             if (template != null)
-                child.output.X(template.i());
+                child.output.SetAttributes(template.i());
             command.Execute(child);
         }
 
@@ -292,7 +292,7 @@ namespace Twitter.Connector
             command.Execute(child);
             foreach (ExecutionContext2 row in child.GetRows())
             {
-                output.X(row.i());
+                output.SetAttributes(row.i());
                 Ws();
             }
         }
@@ -339,7 +339,7 @@ namespace Twitter.Connector
         public void Lx(IOperationContext context)
         {
             ExecutionContext2 row = rows[index++];
-            context.Wn().X(row.i());
+            context.Wn().SetAttributes(row.i());
             context.Ws();
         }
 

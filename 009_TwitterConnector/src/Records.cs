@@ -76,7 +76,7 @@ namespace Twitter.Connector
         }
 
         /// <summary>Adds every given value, replacing values of the same names.</summary>
-        public void X(ItemAttribute[] values)
+        public void SetAttributes(ItemAttribute[] values)
         {
             foreach (ItemAttribute a in values)
                 Remove(a.Name);
@@ -195,7 +195,7 @@ namespace Twitter.Connector
         /// <summary>A record with the values of another.</summary>
         public RecordAdapter(Item item, bool readOnly)
         {
-            X(item.i());
+            SetAttributes(item.i());
         }
         public Item B()
         {

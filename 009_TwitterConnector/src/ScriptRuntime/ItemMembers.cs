@@ -116,7 +116,7 @@ namespace Twitter.Connector
         public void ys(Item other, bool replace)
         {
             if (replace)
-                X(other.i());
+                SetAttributes(other.i());
             else
                 attributes.AddRange(other.i());
         }
