@@ -117,10 +117,10 @@ namespace Twitter.Connector
             Item output = pResult.PeekOutput();
             string fo = output.h("odata:format");
             string contentType;
-            if (Helpers.X(fo))
+            if (Helpers.IsNullOrEmpty(fo))
             {
                 String accept = pResult.GetItem("").h("Accept");
-                if (!Helpers.X(accept))
+                if (!Helpers.IsNullOrEmpty(accept))
                 {
                     if (accept.IndexOf("application/xml") > -1 || accept.IndexOf("application/atom+xml") > -1)
                     {

@@ -788,7 +788,7 @@ namespace Twitter.Connector
 															{
 																this.Options.p = "jsonp";
 																ItemList values;
-																skip = !Helpers.X(value);
+																skip = !Helpers.IsNullOrEmpty(value);
 																if (!skip)
 																{
 																	values = input.yQ("callback", true);
@@ -798,7 +798,7 @@ namespace Twitter.Connector
 																		value = (string)values.Get(0);
 																	}
 																}
-																skip = !Helpers.X(value);
+																skip = !Helpers.IsNullOrEmpty(value);
 																if (!skip)
 																{
 																	values = input.yQ("jsonp", true);
@@ -808,7 +808,7 @@ namespace Twitter.Connector
 																		value = (string)values.Get(0);
 																	}
 																}
-																skip = !Helpers.X(value);
+																skip = !Helpers.IsNullOrEmpty(value);
 																if (!skip)
 																{
 																	value = "jsonpResponse";

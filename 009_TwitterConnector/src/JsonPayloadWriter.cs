@@ -51,7 +51,7 @@ namespace Twitter.Connector
 		protected internal override void WriteFeedStart(ExecutionContext pResultset, Item pRow)
 		{
 			String callback = GetCallback();
-			if (!Helpers.X(callback))
+			if (!Helpers.IsNullOrEmpty(callback))
 			{
 				F.Append(callback).Append("(");
 			}
@@ -120,7 +120,7 @@ namespace Twitter.Connector
             if (W)
             {
                 String callback = GetCallback();
-                if (!Helpers.X(callback))
+                if (!Helpers.IsNullOrEmpty(callback))
                 {
                     F.Append(callback).Append("(");
                 }
@@ -365,7 +365,7 @@ namespace Twitter.Connector
 				if (this.ODataVersion >= ODataFeedWriter.Version3)
 				{
 					string nexturl = U(pResultset);
-					if (Helpers.X(nexturl))
+					if (Helpers.IsNullOrEmpty(nexturl))
 					{
 						F.Append("]}");
 					}
@@ -393,22 +393,22 @@ namespace Twitter.Connector
 					else
 					{
 						string nexturl = pResultset.PeekOutput().h("odata:nexturl");
-						if (Helpers.X(nexturl))
+						if (Helpers.IsNullOrEmpty(nexturl))
 						{
 							nexturl = U(pResultset);
 						}
-						if (!Helpers.X(nexturl))
+						if (!Helpers.IsNullOrEmpty(nexturl))
 						{
 							F.Append(",\r\n\"__next\": \"").Append(nexturl).Append("\"");
 						}
 
 						string count = RequestInput.yO("odata:count", true);
-						if (Helpers.X(count))
+						if (Helpers.IsNullOrEmpty(count))
 						{
 							count = RequestInput.yO("odata:return_count", true);
 						}
 
-						if (!Helpers.X(count))
+						if (!Helpers.IsNullOrEmpty(count))
 						{
 							F.Append(",\r\n\"__count\": \"").Append(count).Append("\"");
 						}
@@ -421,7 +421,7 @@ namespace Twitter.Connector
 			}
 			
 			String callback = GetCallback();
-			if (!Helpers.X(callback))
+			if (!Helpers.IsNullOrEmpty(callback))
 			{
 				F.Append(");");
 			}
@@ -432,7 +432,7 @@ namespace Twitter.Connector
 		private string GetCallback()
 		{
 			string callback = RequestInput.yO("odata:callback", true);
-			if (Helpers.X(callback))
+			if (Helpers.IsNullOrEmpty(callback))
 			{
 				return callback;
 			}

@@ -28,7 +28,7 @@ namespace Twitter.Connector
 
 		private string GetOperationName()
 		{
-			if(Helpers.X(Title) || !Name.Equals("MIRORELOperation"))
+			if(Helpers.IsNullOrEmpty(Title) || !Name.Equals("MIRORELOperation"))
 			{
 				return Name;
 			}
@@ -309,7 +309,7 @@ namespace Twitter.Connector
 
 		public void Load(string script)
 		{
-			if(!Helpers.X(script))
+			if(!Helpers.IsNullOrEmpty(script))
 			{
 				Inputs = new ItemList();
 				Outputs = new ItemList();
@@ -566,7 +566,7 @@ namespace Twitter.Connector
 							output.eb("info:precision", argument.N);
 							output.eb("info:other", argument.q);
 							output.eb("info:alias", argument.K);
-							if(!Helpers.X(prefix))
+							if(!Helpers.IsNullOrEmpty(prefix))
 							{
 								int index = 0;
 								for(; index < NamespacePrefixes.Count(); index++)
@@ -1121,7 +1121,7 @@ namespace Twitter.Connector
 				}
 				if(!attribute.bls && !attribute.t)
 				{
-					string value = postData.yO(Helpers.X(argument.K) ? argument.f : argument.K, false);
+					string value = postData.yO(Helpers.IsNullOrEmpty(argument.K) ? argument.f : argument.K, false);
 					if(value == null)
 					{
 						value = postData.yO(attribute.u, false);
@@ -1326,7 +1326,7 @@ namespace Twitter.Connector
 					{
 						throw ExceptionFactory.Y(serviceName, "The operation {0} expects a single value for the attribute {1}. More than one value was provided.", new object[] { GetOperationName(), argument.f });
 					}
-					if(!found && !Helpers.X(argument.t))
+					if(!found && !Helpers.IsNullOrEmpty(argument.t))
 					{
 						string resolved = null;
 						if(resolverSource != null)
@@ -1636,31 +1636,31 @@ namespace Twitter.Connector
 					OperationArgument argument = (OperationArgument)Inputs.Get(i);
 					xml = xml + "<input name=\"" + argument.f + "\" ";
 					xml = xml + "description=\"" + Helpers.o(argument.L) + "\" ";
-					if(!Helpers.X(argument.J))
+					if(!Helpers.IsNullOrEmpty(argument.J))
 					{
 						xml = xml + "default=\"" + Helpers.o(argument.J) + "\" ";
 					}
-					if(!Helpers.X(argument.t))
+					if(!Helpers.IsNullOrEmpty(argument.t))
 					{
 						xml = xml + "source=\"" + argument.t + "\" ";
 					}
-					if(!Helpers.X(argument.V))
+					if(!Helpers.IsNullOrEmpty(argument.V))
 					{
 						xml = xml + "style=\"" + argument.V + "\" ";
 					}
-					if(!Helpers.X(argument.H))
+					if(!Helpers.IsNullOrEmpty(argument.H))
 					{
 						xml = xml + "group=\"" + argument.H + "\" ";
 					}
-					if(!Helpers.X(argument.A))
+					if(!Helpers.IsNullOrEmpty(argument.A))
 					{
 						xml = xml + "xs:type=\"" + argument.A + "\" ";
 					}
-					if(!Helpers.X(argument.q))
+					if(!Helpers.IsNullOrEmpty(argument.q))
 					{
 						xml = xml + "other=\"" + argument.q + "\" ";
 					}
-					if(!Helpers.X(argument.K))
+					if(!Helpers.IsNullOrEmpty(argument.K))
 					{
 						xml = xml + "alias=\"" + argument.K + "\" ";
 					}
@@ -1688,15 +1688,15 @@ namespace Twitter.Connector
 				{
 					OperationArgument argument = (OperationArgument)Outputs.Get(i);
 					xml = xml + "<output name=\"" + argument.f + "\" ";
-					if(!Helpers.X(argument.A))
+					if(!Helpers.IsNullOrEmpty(argument.A))
 					{
 						xml = xml + "xs:type=\"" + argument.A + "\" ";
 					}
-					if(!Helpers.X(argument.q))
+					if(!Helpers.IsNullOrEmpty(argument.q))
 					{
 						xml = xml + "other=\"" + argument.q + "\" ";
 					}
-					if(!Helpers.X(argument.K))
+					if(!Helpers.IsNullOrEmpty(argument.K))
 					{
 						xml = xml + "alias=\"" + argument.K + "\" ";
 					}
@@ -1710,27 +1710,27 @@ namespace Twitter.Connector
 					OperationArgument argument = (OperationArgument)Attributes.Get(i);
 					xml = xml + "<attr name=\"" + Helpers.o(argument.f) + "\" ";
 					xml = xml + "description=\"" + Helpers.o(argument.L) + "\" ";
-					if(!Helpers.X(argument.V))
+					if(!Helpers.IsNullOrEmpty(argument.V))
 					{
 						xml = xml + "style=\"" + argument.V + "\" ";
 					}
-					if(!Helpers.X(argument.A))
+					if(!Helpers.IsNullOrEmpty(argument.A))
 					{
 						xml = xml + "xs:type=\"" + argument.A + "\" ";
 					}
-					if(!Helpers.X(argument.O))
+					if(!Helpers.IsNullOrEmpty(argument.O))
 					{
 						xml = xml + "columnsize=\"" + argument.O + "\" ";
 					}
-					if(!Helpers.X(argument.N))
+					if(!Helpers.IsNullOrEmpty(argument.N))
 					{
 						xml = xml + "precision=\"" + argument.N + "\" ";
 					}
-					if(!Helpers.X(argument.q))
+					if(!Helpers.IsNullOrEmpty(argument.q))
 					{
 						xml = xml + "other=\"" + argument.q + "\" ";
 					}
-					if(!Helpers.X(argument.K))
+					if(!Helpers.IsNullOrEmpty(argument.K))
 					{
 						xml = xml + "alias=\"" + argument.K + "\" ";
 					}
@@ -1856,23 +1856,23 @@ namespace Twitter.Connector
 		public string BuildCompactXml()
 		{
 			string xml = "<" + DirectiveDescriptor.o(serviceName, "info") + " ";
-			if(!Helpers.X(Title))
+			if(!Helpers.IsNullOrEmpty(Title))
 			{
 				xml = xml + "title=\"" + Title + "\" ";
 			}
-			if(!Helpers.X(Description))
+			if(!Helpers.IsNullOrEmpty(Description))
 			{
 				xml = xml + "description=\"" + Description + "\" ";
 			}
-			if(!Helpers.X(Url))
+			if(!Helpers.IsNullOrEmpty(Url))
 			{
 				xml = xml + "url=\"" + Url + "\" ";
 			}
-			if(!Helpers.X(Style))
+			if(!Helpers.IsNullOrEmpty(Style))
 			{
 				xml = xml + "style=\"" + Style + "\" ";
 			}
-			if(!Helpers.X(Link))
+			if(!Helpers.IsNullOrEmpty(Link))
 			{
 				xml = xml + "link=\"" + Link + "\" ";
 			}
@@ -1880,27 +1880,27 @@ namespace Twitter.Connector
 			{
 				xml += "strict=\"true\" ";
 			}
-			if(!Helpers.X(TreatAs))
+			if(!Helpers.IsNullOrEmpty(TreatAs))
 			{
 				xml = xml + "treatas=\"" + TreatAs + "\" ";
 			}
-			if(!Helpers.X(Keywords))
+			if(!Helpers.IsNullOrEmpty(Keywords))
 			{
 				xml = xml + "keywords=\"" + Keywords + "\" ";
 			}
-			if(!Helpers.X(Properties))
+			if(!Helpers.IsNullOrEmpty(Properties))
 			{
 				xml = xml + "properties=\"" + Properties + "\" ";
 			}
-			if(!Helpers.X(Connection))
+			if(!Helpers.IsNullOrEmpty(Connection))
 			{
 				xml = xml + "connection=\"" + Connection + "\" ";
 			}
-			if(!Helpers.X(RestrictUser))
+			if(!Helpers.IsNullOrEmpty(RestrictUser))
 			{
 				xml = xml + "restrictuser=\"" + RestrictUser + "\" ";
 			}
-			if(!Helpers.X(RestrictRole))
+			if(!Helpers.IsNullOrEmpty(RestrictRole))
 			{
 				xml = xml + "restrictrole=\"" + RestrictRole + "\" ";
 			}
@@ -1924,31 +1924,31 @@ namespace Twitter.Connector
 				{
 					xml = xml + "default=\"" + Helpers.o(argument.J) + "\" ";
 				}
-				if(!Helpers.X(argument.t))
+				if(!Helpers.IsNullOrEmpty(argument.t))
 				{
 					xml = xml + "source=\"" + argument.t + "\" ";
 				}
-				if(!Helpers.X(argument.V))
+				if(!Helpers.IsNullOrEmpty(argument.V))
 				{
 					xml = xml + "style=\"" + argument.V + "\" ";
 				}
-				if(!Helpers.X(argument.H))
+				if(!Helpers.IsNullOrEmpty(argument.H))
 				{
 					xml = xml + "group=\"" + argument.H + "\" ";
 				}
-				if(!Helpers.X(argument.A))
+				if(!Helpers.IsNullOrEmpty(argument.A))
 				{
 					xml = xml + "xs:type=\"" + argument.A + "\" ";
 				}
-				if(!Helpers.X(argument.q))
+				if(!Helpers.IsNullOrEmpty(argument.q))
 				{
 					xml = xml + "other=\"" + argument.q + "\" ";
 				}
-				if(!Helpers.X(argument.K))
+				if(!Helpers.IsNullOrEmpty(argument.K))
 				{
 					xml = xml + "alias=\"" + argument.K + "\" ";
 				}
-				if(!Helpers.X(argument.G))
+				if(!Helpers.IsNullOrEmpty(argument.G))
 				{
 					xml = xml + "properties=\"" + argument.G + "\" ";
 				}
@@ -1981,43 +1981,43 @@ namespace Twitter.Connector
 				OperationArgument argument = (OperationArgument)Attributes.Get(i);
 				xml = xml + "<attr name=\"" + Helpers.o(argument.f) + "\" ";
 				xml = xml + "description=\"" + Helpers.o(argument.L) + "\" ";
-				if(!Helpers.X(argument.V))
+				if(!Helpers.IsNullOrEmpty(argument.V))
 				{
 					xml = xml + "style=\"" + argument.V + "\" ";
 				}
-				if(!Helpers.X(argument.A))
+				if(!Helpers.IsNullOrEmpty(argument.A))
 				{
 					xml = xml + "xs:type=\"" + argument.A + "\" ";
 				}
-				if(!Helpers.X(argument.q))
+				if(!Helpers.IsNullOrEmpty(argument.q))
 				{
 					xml = xml + "other=\"" + argument.q + "\" ";
 				}
-				if(!Helpers.X(argument.K))
+				if(!Helpers.IsNullOrEmpty(argument.K))
 				{
 					xml = xml + "alias=\"" + argument.K + "\" ";
 				}
-				if(!Helpers.X(argument.G))
+				if(!Helpers.IsNullOrEmpty(argument.G))
 				{
 					xml = xml + "properties=\"" + argument.G + "\" ";
 				}
-				if(!Helpers.X(argument.O))
+				if(!Helpers.IsNullOrEmpty(argument.O))
 				{
 					xml = xml + "columnsize=\"" + argument.O + "\" ";
 				}
-				if(!Helpers.X(argument.S))
+				if(!Helpers.IsNullOrEmpty(argument.S))
 				{
 					xml = xml + "scale=\"" + argument.S + "\" ";
 				}
-				if(!Helpers.X(argument.N))
+				if(!Helpers.IsNullOrEmpty(argument.N))
 				{
 					xml = xml + "precision=\"" + argument.N + "\" ";
 				}
-				if(!Helpers.X(argument.y))
+				if(!Helpers.IsNullOrEmpty(argument.y))
 				{
 					xml = xml + "reference=\"" + argument.y + "\" ";
 				}
-				if(!Helpers.X(argument.J))
+				if(!Helpers.IsNullOrEmpty(argument.J))
 				{
 					xml = xml + "default=\"" + Helpers.o(argument.J) + "\" ";
 				}
@@ -2049,27 +2049,27 @@ namespace Twitter.Connector
 			{
 				OperationArgument argument = (OperationArgument)Outputs.Get(i);
 				xml = xml + "<output name=\"" + argument.f + "\" ";
-				if(!Helpers.X(argument.A))
+				if(!Helpers.IsNullOrEmpty(argument.A))
 				{
 					xml = xml + "xs:type=\"" + argument.A + "\" ";
 				}
-				if(!Helpers.X(argument.H))
+				if(!Helpers.IsNullOrEmpty(argument.H))
 				{
 					xml = xml + "group=\"" + argument.H + "\" ";
 				}
-				if(!Helpers.X(argument.O))
+				if(!Helpers.IsNullOrEmpty(argument.O))
 				{
 					xml = xml + "columnsize=\"" + argument.O + "\" ";
 				}
-				if(!Helpers.X(argument.N))
+				if(!Helpers.IsNullOrEmpty(argument.N))
 				{
 					xml = xml + "precision=\"" + argument.N + "\" ";
 				}
-				if(!Helpers.X(argument.q))
+				if(!Helpers.IsNullOrEmpty(argument.q))
 				{
 					xml = xml + "other=\"" + argument.q + "\" ";
 				}
-				if(!Helpers.X(argument.K))
+				if(!Helpers.IsNullOrEmpty(argument.K))
 				{
 					xml = xml + "alias=\"" + argument.K + "\" ";
 				}
@@ -2081,7 +2081,7 @@ namespace Twitter.Connector
 
 		private IndexTable<string, string> ParseCompileOptions(string options)
 		{
-			if(Helpers.X(options))
+			if(Helpers.IsNullOrEmpty(options))
 			{
 				return null;
 			}
@@ -2089,7 +2089,7 @@ namespace Twitter.Connector
 			string[] parts = StringHelper2.Split(options, ";");
 			foreach(string part in parts)
 			{
-				if(Helpers.X(part))
+				if(Helpers.IsNullOrEmpty(part))
 				{
 					continue;
 				}
@@ -2110,7 +2110,7 @@ namespace Twitter.Connector
 
 		public string GetCompileOption(string name)
 		{
-			if(compileOptions == null || Helpers.X(name) || !compileOptions.ContainsKey(name.ToLower()))
+			if(compileOptions == null || Helpers.IsNullOrEmpty(name) || !compileOptions.ContainsKey(name.ToLower()))
 			{
 				return null;
 			}

@@ -134,7 +134,7 @@ namespace Twitter.Connector
             for (int n = 0; n < attributes.Count(); n++)
             {
                 AttributeNode attribute = attributes.Get(n) as AttributeNode;
-                if (attribute == null || Helpers.X(attribute.V()))
+                if (attribute == null || Helpers.IsNullOrEmpty(attribute.V()))
                     throw new ConnectorException("mirorel:attribute", "A keyword attribute has no name.");
             }
         }

@@ -58,7 +58,7 @@ namespace Twitter.Connector
             R = output.h("odata:link") ?? "";
             if (R.Length > 0 && !R.EndsWith("/"))
                 R += "/";
-            if (!Helpers.X(output.h("odata:namespace")))
+            if (!Helpers.IsNullOrEmpty(output.h("odata:namespace")))
                 bmu = output.h("odata:namespace");
             bmv = output.h("odata:name") ?? "";
             bmx = bmv;
@@ -124,7 +124,7 @@ namespace Twitter.Connector
         {
             C = new TextBuilder();
             string key = row.h("odata:key");
-            if (!Helpers.X(key))
+            if (!Helpers.IsNullOrEmpty(key))
                 C.Append("(").Append(key).Append(")");
         }
 
@@ -138,7 +138,7 @@ namespace Twitter.Connector
         protected internal string U(ExecutionContext context)
         {
             string token = context.PeekOutput().h("odata:skiptoken");
-            return Helpers.X(token) ? null : R + bmx + "?$skiptoken=" + Uri.EscapeDataString(token);
+            return Helpers.IsNullOrEmpty(token) ? null : R + bmx + "?$skiptoken=" + Uri.EscapeDataString(token);
         }
 
         private void Start(ExecutionContext context, Item row)

@@ -12,7 +12,7 @@ namespace Twitter.Connector
     internal static class Helpers
     {
         /// <summary>Null or empty.</summary>
-        public static bool X(string s)
+        public static bool IsNullOrEmpty(string s)
         {
             return string.IsNullOrEmpty(s);
         }
@@ -100,7 +100,7 @@ namespace Twitter.Connector
         /// <summary>The name of a script: its file name without the extension.</summary>
         public static string w(string path)
         {
-            if (X(path))
+            if (IsNullOrEmpty(path))
                 return "MIRORELOperation";
             return System.IO.Path.GetFileNameWithoutExtension(path.Replace('\\', '/').Substring(path.Replace('\\', '/').LastIndexOf('/') + 1));
         }
@@ -143,7 +143,7 @@ namespace Twitter.Connector
         /// </summary>
         public static bool aC(string path, Item pathInfo)
         {
-            if (X(path))
+            if (IsNullOrEmpty(path))
                 return false;
             int open = path.IndexOf('(');
             int close = path.LastIndexOf(')');
@@ -194,7 +194,7 @@ namespace Twitter.Connector
         /// <summary>An attribute name as a script writes it: name, name# (all values) or a pattern with *; null when it is no name. u is the name without #, w as written.</summary>
         public static KnownAttribute hV(string name)
         {
-            if (X(name) || !Regex.IsMatch(name, "^[A-Za-z_][A-Za-z0-9_:.\\-]*#?$|^[A-Za-z0-9_:.\\-]*\\*[A-Za-z0-9_:.\\-*]*$"))
+            if (IsNullOrEmpty(name) || !Regex.IsMatch(name, "^[A-Za-z_][A-Za-z0-9_:.\\-]*#?$|^[A-Za-z0-9_:.\\-]*\\*[A-Za-z0-9_:.\\-*]*$"))
                 return null;
             KnownAttribute attribute = new KnownAttribute();
             attribute.t = name.IndexOf('*') >= 0;
