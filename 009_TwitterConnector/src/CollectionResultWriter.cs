@@ -42,7 +42,7 @@ namespace Twitter.Connector
                 Item output = pResultset.GetItem("_response");
                 if (output != null)
                 {
-                    output.eb("statuscode", "" + 204);
+                    output.SetAttribute("statuscode", "" + 204);
                 }
             }
             else
@@ -58,11 +58,11 @@ namespace Twitter.Connector
             {
                 if (pIsEmpty)
                 {
-                    output.eb("statuscode", "400");
+                    output.SetAttribute("statuscode", "400");
                 }
                 else
                 {
-                    output.eb("statuscode", "200");
+                    output.SetAttribute("statuscode", "200");
                 }
             }
         }

@@ -343,7 +343,7 @@ namespace Twitter.Connector
 				string gadget = BuildGadgetXml();
 				if(context.GetItem("") != null)
 				{
-					context.GetItem("").eb("Content-Type", "application/xml");
+					context.GetItem("").SetAttribute("Content-Type", "application/xml");
 				}
 				context.Options.f = ByteEncoder.jf(gadget);
 			}
@@ -357,8 +357,8 @@ namespace Twitter.Connector
 				string query = BuildExcelQuery(context.GetInput(), format);
 				if(context.GetItem("") != null)
 				{
-					context.GetItem("").eb("Content-Type", "application/vnd.ms-excel");
-					context.GetItem("").eb("Content-Disposition", "attachment; filename=" + GetOperationName() + ".xml");
+					context.GetItem("").SetAttribute("Content-Type", "application/vnd.ms-excel");
+					context.GetItem("").SetAttribute("Content-Disposition", "attachment; filename=" + GetOperationName() + ".xml");
 				}
 				context.Options.f = ByteEncoder.jf(query);
 			}
@@ -369,7 +369,7 @@ namespace Twitter.Connector
 			}
 			else if(context.Options.p != null && context.Options.p.Equals("info-j"))
 			{
-				context.GetItem("").eb("Content-Type", "application/json;charset=utf-8");
+				context.GetItem("").SetAttribute("Content-Type", "application/json;charset=utf-8");
 				string info = BuildJsonInfo();
 				context.Options.f = ByteEncoder.jf(info);
 			}
@@ -407,38 +407,38 @@ namespace Twitter.Connector
 					}
 				}
 				Item meta = context.GetMeta();
-				meta.eb("rss:title", title);
-				meta.eb("rss:description", description);
-				meta.eb("info:methods", Methods);
-				meta.eb("info:keywords", Keywords);
-				meta.eb("info:url", Url);
-				meta.eb("info:treatas", TreatAs);
-				meta.eb("info:properties", Properties);
-				meta.eb("info:connection", Connection);
-				meta.eb("info:restrictuser", RestrictUser);
-				meta.eb("info:restrictrole", RestrictRole);
+				meta.SetAttribute("rss:title", title);
+				meta.SetAttribute("rss:description", description);
+				meta.SetAttribute("info:methods", Methods);
+				meta.SetAttribute("info:keywords", Keywords);
+				meta.SetAttribute("info:url", Url);
+				meta.SetAttribute("info:treatas", TreatAs);
+				meta.SetAttribute("info:properties", Properties);
+				meta.SetAttribute("info:connection", Connection);
+				meta.SetAttribute("info:restrictuser", RestrictUser);
+				meta.SetAttribute("info:restrictrole", RestrictRole);
 				Item output = context.GetOutputItem();
 				output.et("info", "http://www.connector.example/ns/v2/info");
 				if(Format == ModeFull)
 				{
-					output.eb("info:type", "summary");
-					output.eb("info:name", title);
-					output.eb("info:title", title);
-					output.eb("info:description", description);
-					output.eb("info:methods", Methods);
-					output.eb("info:keywords", Keywords);
-					output.eb("info:url", Url);
-					output.eb("info:treatas", TreatAs);
-					output.eb("info:properties", Properties);
-					output.eb("info:connection", Connection);
-					output.eb("info:restrictuser", RestrictUser);
-					output.eb("info:restrictrole", RestrictRole);
+					output.SetAttribute("info:type", "summary");
+					output.SetAttribute("info:name", title);
+					output.SetAttribute("info:title", title);
+					output.SetAttribute("info:description", description);
+					output.SetAttribute("info:methods", Methods);
+					output.SetAttribute("info:keywords", Keywords);
+					output.SetAttribute("info:url", Url);
+					output.SetAttribute("info:treatas", TreatAs);
+					output.SetAttribute("info:properties", Properties);
+					output.SetAttribute("info:connection", Connection);
+					output.SetAttribute("info:restrictuser", RestrictUser);
+					output.SetAttribute("info:restrictrole", RestrictRole);
 					Cursor cursor = OtherInfo.GetCursor();
 					while(cursor.MoveNext())
 					{
 						string key = (string)cursor.GetCurrent();
 						string value = (string)OtherInfo.Get(key);
-						output.eb("other:" + key, value);
+						output.SetAttribute("other:" + key, value);
 					}
 					context.InvokeCallback(output);
 				}
@@ -453,35 +453,35 @@ namespace Twitter.Connector
 						{
 							continue;
 						}
-						output.eb("info:type", "data");
-						output.eb("info:name", argument.f);
+						output.SetAttribute("info:type", "data");
+						output.SetAttribute("info:name", argument.f);
 						dataNames.Add(argument.f);
-						output.eb("info:datatype", argument.A);
-						output.eb("info:description", argument.L);
-						output.eb("info:required", argument.j ? "true" : "false");
-						output.eb("info:iskey", argument.ble.ToString());
-						output.eb("info:isreadonly", argument.blf.ToString());
-						output.eb("info:normalized", argument.blg.ToString());
-						output.eb("info:isnullable", argument.blh.ToString());
-						output.eb("info:properties", argument.G);
-						output.eb("info:columnsize", argument.O);
-						output.eb("info:precision", argument.N);
-						output.eb("info:other", argument.q);
-						output.eb("info:alias", argument.K);
-						output.eb("info:scale", argument.S);
-						output.eb("info:references", argument.y);
-						output.eb("info:relationships", argument.p);
+						output.SetAttribute("info:datatype", argument.A);
+						output.SetAttribute("info:description", argument.L);
+						output.SetAttribute("info:required", argument.j ? "true" : "false");
+						output.SetAttribute("info:iskey", argument.ble.ToString());
+						output.SetAttribute("info:isreadonly", argument.blf.ToString());
+						output.SetAttribute("info:normalized", argument.blg.ToString());
+						output.SetAttribute("info:isnullable", argument.blh.ToString());
+						output.SetAttribute("info:properties", argument.G);
+						output.SetAttribute("info:columnsize", argument.O);
+						output.SetAttribute("info:precision", argument.N);
+						output.SetAttribute("info:other", argument.q);
+						output.SetAttribute("info:alias", argument.K);
+						output.SetAttribute("info:scale", argument.S);
+						output.SetAttribute("info:references", argument.y);
+						output.SetAttribute("info:relationships", argument.p);
 						if(argument.B != null && argument.B.Count() > 0)
 						{
 							output.eI("info:value", argument.B);
 						}
-						output.eb("info:default", argument.J);
+						output.SetAttribute("info:default", argument.J);
 						Cursor cursor = argument.u.GetCursor();
 						while(cursor.MoveNext())
 						{
 							string key = (string)cursor.GetCurrent();
 							string value = (string)argument.u.Get(key);
-							output.eb("other:" + key, value);
+							output.SetAttribute("other:" + key, value);
 						}
 						context.InvokeCallback(output);
 					}
@@ -496,27 +496,27 @@ namespace Twitter.Connector
 						{
 							continue;
 						}
-						output.eb("info:type", "input");
-						output.eb("info:name", argument.f);
-						output.eb("info:datatype", argument.A);
-						output.eb("info:description", argument.L);
-						output.eb("info:required", argument.j ? "true" : "false");
-						output.eb("info:group", argument.H ?? "");
-						output.eb("info:source", argument.t);
-						output.eb("info:style", argument.V);
-						output.eb("info:other", argument.q);
-						output.eb("info:alias", argument.K);
+						output.SetAttribute("info:type", "input");
+						output.SetAttribute("info:name", argument.f);
+						output.SetAttribute("info:datatype", argument.A);
+						output.SetAttribute("info:description", argument.L);
+						output.SetAttribute("info:required", argument.j ? "true" : "false");
+						output.SetAttribute("info:group", argument.H ?? "");
+						output.SetAttribute("info:source", argument.t);
+						output.SetAttribute("info:style", argument.V);
+						output.SetAttribute("info:other", argument.q);
+						output.SetAttribute("info:alias", argument.K);
 						if(argument.B != null && argument.B.Count() > 0)
 						{
 							output.eI("info:value", argument.B);
 						}
-						output.eb("info:default", argument.J);
+						output.SetAttribute("info:default", argument.J);
 						Cursor cursor = argument.u.GetCursor();
 						while(cursor.MoveNext())
 						{
 							string key = (string)cursor.GetCurrent();
 							string value = (string)argument.u.Get(key);
-							output.eb("other:" + key, value);
+							output.SetAttribute("other:" + key, value);
 						}
 						context.InvokeCallback(output);
 					}
@@ -530,9 +530,9 @@ namespace Twitter.Connector
 							output.Le("*");
 							string prefix = (string)NamespacePrefixes.Get(i);
 							string uri = (string)NamespaceUris.Get(i);
-							output.eb("info:prefix", prefix);
-							output.eb("info:namespace", uri);
-							output.eb("info:type", "namespace");
+							output.SetAttribute("info:prefix", prefix);
+							output.SetAttribute("info:namespace", uri);
+							output.SetAttribute("info:type", "namespace");
 							context.InvokeCallback(output);
 						}
 					}
@@ -558,14 +558,14 @@ namespace Twitter.Connector
 							{
 								prefix = (string)NamespacePrefixes.Get(0);
 							}
-							output.eb("info:type", "output");
-							output.eb("info:name", ((prefix.Length == 0) ? "" : (prefix + ":")) + localName);
-							output.eb("info:datatype", argument.A);
-							output.eb("info:description", argument.L);
-							output.eb("info:columnsize", argument.O);
-							output.eb("info:precision", argument.N);
-							output.eb("info:other", argument.q);
-							output.eb("info:alias", argument.K);
+							output.SetAttribute("info:type", "output");
+							output.SetAttribute("info:name", ((prefix.Length == 0) ? "" : (prefix + ":")) + localName);
+							output.SetAttribute("info:datatype", argument.A);
+							output.SetAttribute("info:description", argument.L);
+							output.SetAttribute("info:columnsize", argument.O);
+							output.SetAttribute("info:precision", argument.N);
+							output.SetAttribute("info:other", argument.q);
+							output.SetAttribute("info:alias", argument.K);
 							if(!Helpers.IsNullOrEmpty(prefix))
 							{
 								int index = 0;
@@ -573,13 +573,13 @@ namespace Twitter.Connector
 								{
 									if(prefix.Equals((string)NamespacePrefixes.Get(index)))
 									{
-										output.eb("info:ns", (string)NamespaceUris.Get(index));
+										output.SetAttribute("info:ns", (string)NamespaceUris.Get(index));
 										break;
 									}
 								}
 								if(index == NamespacePrefixes.Count())
 								{
-									output.eb("info:ns", "http://www.connector.example/ns/v2/anonymous/");
+									output.SetAttribute("info:ns", "http://www.connector.example/ns/v2/anonymous/");
 								}
 							}
 							Cursor cursor = argument.u.GetCursor();
@@ -587,7 +587,7 @@ namespace Twitter.Connector
 							{
 								string key = (string)cursor.GetCurrent();
 								string value = (string)argument.u.Get(key);
-								output.eb("other:" + key, value);
+								output.SetAttribute("other:" + key, value);
 							}
 							context.InvokeCallback(output);
 						}
@@ -1248,25 +1248,25 @@ namespace Twitter.Connector
 			meta.eI("_opname", GetOperationName());
 			if(Title.Length > 0)
 			{
-				meta.eb("rss:title", Title);
+				meta.SetAttribute("rss:title", Title);
 			}
 			else
 			{
-				meta.eb("rss:title", GetOperationName());
+				meta.SetAttribute("rss:title", GetOperationName());
 			}
-			meta.eb("rss:description", Description);
+			meta.SetAttribute("rss:description", Description);
 			if(meta.i("rss:link") == 0)
 			{
 				if(Link.Length > 0)
 				{
-					meta.eb("rss:link", Link);
+					meta.SetAttribute("rss:link", Link);
 				}
 				else
 				{
 					string link = Helpers.i() + "?@html";
 					if(link.Length > 0)
 					{
-						meta.eb("rss:link", link);
+						meta.SetAttribute("rss:link", link);
 					}
 				}
 			}
@@ -1456,31 +1456,31 @@ namespace Twitter.Connector
 			meta.eI("_opname", GetOperationName());
 			if(Title.Length > 0)
 			{
-				meta.eb("rss:title", Title);
+				meta.SetAttribute("rss:title", Title);
 			}
 			else
 			{
-				meta.eb("rss:title", GetOperationName());
+				meta.SetAttribute("rss:title", GetOperationName());
 			}
-			meta.eb("rss:description", Description);
+			meta.SetAttribute("rss:description", Description);
 			if(meta.i("rss:link") == 0)
 			{
 				if(Link.Length > 0)
 				{
-					meta.eb("rss:link", Link);
+					meta.SetAttribute("rss:link", Link);
 				}
 				else
 				{
 					string link = Helpers.i() + "?@html";
 					if(link.Length > 0)
 					{
-						meta.eb("rss:link", link);
+						meta.SetAttribute("rss:link", link);
 					}
 				}
 			}
 			if(meta.i("rss:treatas") == 0 && TreatAs != null)
 			{
-				meta.eb("rss:treatas", TreatAs);
+				meta.SetAttribute("rss:treatas", TreatAs);
 			}
 			for(int i = NamespacePrefixes.Count() - 1; i >= 0 && i < NamespacePrefixes.Count(); i--)
 			{

@@ -89,7 +89,7 @@ namespace Twitter.Connector
             l = true;
             Item response = context.GetItem("_response");
             if (response != null)
-                response.eb("statuscode", "500");
+                response.SetAttribute("statuscode", "500");
         }
 
         protected internal virtual void WriteFeedStart(ExecutionContext context, Item row)
@@ -116,7 +116,7 @@ namespace Twitter.Connector
         {
             Item response = context.GetItem("_response");
             if (response != null && isEmpty)
-                response.eb("statuscode", "404");
+                response.SetAttribute("statuscode", "404");
         }
 
         /// <summary>Takes note of the entry's key (odata:key) for its address.</summary>

@@ -156,9 +156,9 @@ namespace Twitter.Connector
             {
                 int eq = part.IndexOf('=');
                 if (eq < 0)
-                    pathInfo.eb("_defaultVALUE", Unquote(part.Trim()));
+                    pathInfo.SetAttribute("_defaultVALUE", Unquote(part.Trim()));
                 else
-                    pathInfo.eb(part.Substring(0, eq).Trim(), Unquote(part.Substring(eq + 1).Trim()));
+                    pathInfo.SetAttribute(part.Substring(0, eq).Trim(), Unquote(part.Substring(eq + 1).Trim()));
             }
             return true;
         }

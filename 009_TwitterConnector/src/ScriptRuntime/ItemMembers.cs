@@ -23,7 +23,7 @@ namespace Twitter.Connector
         }
 
         /// <summary>Sets one value under name, replacing the values held.</summary>
-        public void eb(string name, string value)
+        public void SetAttribute(string name, string value)
         {
             Remove(name);
             if (value != null)
@@ -32,7 +32,7 @@ namespace Twitter.Connector
 
         public void eI(string name, string value)
         {
-            eb(name, value);
+            SetAttribute(name, value);
         }
 
         /// <summary>Sets the values of a list under name; null removes them.</summary>
@@ -48,7 +48,7 @@ namespace Twitter.Connector
         /// <summary>Declares a namespace prefix (xmlns:prefix).</summary>
         public void et(string prefix, string uri)
         {
-            eb("xmlns:" + prefix, uri);
+            SetAttribute("xmlns:" + prefix, uri);
         }
 
         /// <summary>The prefix names without one take.</summary>
