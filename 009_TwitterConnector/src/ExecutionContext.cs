@@ -741,7 +741,7 @@ namespace Twitter.Connector
 										skip = method != null && !StringHelper2.EqualsIgnoreCase(method, "post") && !StringHelper2.EqualsIgnoreCase(method, "get");
 										if (!skip)
 										{
-											meta.eI("data:httpmethod", value.ToLower());
+											meta.SetAttribute("data:httpmethod", value.ToLower());
 										}
 									}
 									else
@@ -1014,7 +1014,7 @@ namespace Twitter.Connector
 																																							}
 																																							else
 																																							{
-																																								input.eI(name, (ItemList)null);
+																																								input.SetAttribute(name, (ItemList)null);
 																																							}
 																																						}
 																																					}

@@ -473,7 +473,7 @@ namespace Twitter.Connector
 						output.SetAttribute("info:relationships", argument.p);
 						if(argument.B != null && argument.B.Count() > 0)
 						{
-							output.eI("info:value", argument.B);
+							output.SetAttribute("info:value", argument.B);
 						}
 						output.SetAttribute("info:default", argument.J);
 						Cursor cursor = argument.u.GetCursor();
@@ -508,7 +508,7 @@ namespace Twitter.Connector
 						output.SetAttribute("info:alias", argument.K);
 						if(argument.B != null && argument.B.Count() > 0)
 						{
-							output.eI("info:value", argument.B);
+							output.SetAttribute("info:value", argument.B);
 						}
 						output.SetAttribute("info:default", argument.J);
 						Cursor cursor = argument.u.GetCursor();
@@ -1132,7 +1132,7 @@ namespace Twitter.Connector
 					}
 					if(pathInfo.h(attribute.u) != null)
 					{
-						meta.eI("odatapath:" + attribute.u, pathInfo.h(attribute.u));
+						meta.SetAttribute("odatapath:" + attribute.u, pathInfo.h(attribute.u));
 					}
 					int count = input.yk(attribute.u, true);
 					if(count > 1)
@@ -1178,7 +1178,7 @@ namespace Twitter.Connector
 							}
 						}
 					}
-					info.eI(attribute.u, value);
+					info.SetAttribute(attribute.u, value);
 				}
 				else if(attribute.bls)
 				{
@@ -1218,7 +1218,7 @@ namespace Twitter.Connector
 							}
 						}
 					}
-					info.eI(attribute.w, list);
+					info.SetAttribute(attribute.w, list);
 				}
 				else
 				{
@@ -1227,7 +1227,7 @@ namespace Twitter.Connector
 			}
 			if(keyNames.Count() == 1 && info.h((string)keyNames.Get(0)) == null && pathInfo.yO("_defaultVALUE", false) != null)
 			{
-				meta.eI("odatapath:" + keyNames.Get(0), pathInfo.yO("_defaultVALUE", false));
+				meta.SetAttribute("odatapath:" + keyNames.Get(0), pathInfo.yO("_defaultVALUE", false));
 			}
 			ProcessInputs(context, info, input, null);
 			if(context.IsScope(8))
@@ -1236,16 +1236,16 @@ namespace Twitter.Connector
 				string next = input.yO(nextKey, true);
 				if(next != null && info.yO(nextKey, false) == null)
 				{
-					info.eI(nextKey, next);
+					info.SetAttribute(nextKey, next);
 				}
 				string iteratorKey = "iterator@key";
 				string iterator = input.yO(iteratorKey, true);
 				if(iterator != null && info.yO(iteratorKey, false) == null)
 				{
-					info.eI(iteratorKey, iterator);
+					info.SetAttribute(iteratorKey, iterator);
 				}
 			}
-			meta.eI("_opname", GetOperationName());
+			meta.SetAttribute("_opname", GetOperationName());
 			if(Title.Length > 0)
 			{
 				meta.SetAttribute("rss:title", Title);
@@ -1351,7 +1351,7 @@ namespace Twitter.Connector
 					}
 					if(found)
 					{
-						target.eI(attribute.w, value);
+						target.SetAttribute(attribute.w, value);
 					}
 				}
 				else if(attribute.bls)
@@ -1396,7 +1396,7 @@ namespace Twitter.Connector
 							}
 						}
 					}
-					target.eI(attribute.w, list);
+					target.SetAttribute(attribute.w, list);
 				}
 				else
 				{
@@ -1440,7 +1440,7 @@ namespace Twitter.Connector
 								}
 							}
 						}
-						target.eI(name, list);
+						target.SetAttribute(name, list);
 					}
 				}
 			}
@@ -1453,7 +1453,7 @@ namespace Twitter.Connector
 			string resolverSource = context.Options.Q;
 			Item info = new Item("info_item");
 			ProcessInputs(context, info, input, resolverSource);
-			meta.eI("_opname", GetOperationName());
+			meta.SetAttribute("_opname", GetOperationName());
 			if(Title.Length > 0)
 			{
 				meta.SetAttribute("rss:title", Title);
@@ -1498,10 +1498,10 @@ namespace Twitter.Connector
 
 		public void WriteInfoElements(Item target)
 		{
-			target.eI("info:operation", Name);
-			target.eI("info:operation@title", Title);
-			target.eI("info:operation@description", Description);
-			target.eI("info:operation@methods", Methods);
+			target.SetAttribute("info:operation", Name);
+			target.SetAttribute("info:operation@title", Title);
+			target.SetAttribute("info:operation@description", Description);
+			target.SetAttribute("info:operation@methods", Methods);
 			if(Attributes.Count() == 0)
 			{
 				ItemList prefixes = new ItemList();
@@ -1513,8 +1513,8 @@ namespace Twitter.Connector
 					prefixes.Add(prefix);
 					uris.Add(uri);
 				}
-				target.eI("info:prefix", prefixes);
-				target.eI("info:prefix@ns", uris);
+				target.SetAttribute("info:prefix", prefixes);
+				target.SetAttribute("info:prefix@ns", uris);
 				ItemList names = new ItemList();
 				ItemList descriptions = new ItemList();
 				ItemList defaults = new ItemList();
@@ -1551,18 +1551,18 @@ namespace Twitter.Connector
 					keys.Add(argument.ble ? "true" : "false");
 					required.Add(argument.j.ToString());
 				}
-				target.eI("info:input@name", names);
-				target.eI("info:input@description", descriptions);
-				target.eI("info:input@default", defaults);
-				target.eI("info:input@nulldefault", nullDefaults);
-				target.eI("info:input@source", sources);
-				target.eI("info:input@style", styles);
-				target.eI("info:input@group", groups);
-				target.eI("info:input@ds:type", types);
-				target.eI("info:input@other", others);
-				target.eI("info:input@alias", aliases);
-				target.eI("info:input@key", keys);
-				target.eI("info:input@required", required);
+				target.SetAttribute("info:input@name", names);
+				target.SetAttribute("info:input@description", descriptions);
+				target.SetAttribute("info:input@default", defaults);
+				target.SetAttribute("info:input@nulldefault", nullDefaults);
+				target.SetAttribute("info:input@source", sources);
+				target.SetAttribute("info:input@style", styles);
+				target.SetAttribute("info:input@group", groups);
+				target.SetAttribute("info:input@ds:type", types);
+				target.SetAttribute("info:input@other", others);
+				target.SetAttribute("info:input@alias", aliases);
+				target.SetAttribute("info:input@key", keys);
+				target.SetAttribute("info:input@required", required);
 				ItemList outputNames = new ItemList();
 				ItemList outputTypes = new ItemList();
 				ItemList outputDescriptions = new ItemList();
@@ -1577,11 +1577,11 @@ namespace Twitter.Connector
 					outputOthers.Add(argument.q);
 					outputAliases.Add(argument.K);
 				}
-				target.eI("info:output", outputNames);
-				target.eI("info:output@description", outputDescriptions);
-				target.eI("info:output@datatype", outputTypes);
-				target.eI("info:output@other", outputOthers);
-				target.eI("info:output@alias", outputAliases);
+				target.SetAttribute("info:output", outputNames);
+				target.SetAttribute("info:output@description", outputDescriptions);
+				target.SetAttribute("info:output@datatype", outputTypes);
+				target.SetAttribute("info:output@other", outputOthers);
+				target.SetAttribute("info:output@alias", outputAliases);
 			}
 			else
 			{
@@ -1605,14 +1605,14 @@ namespace Twitter.Connector
 					keys.Add(argument.ble ? "true" : "false");
 					readOnly.Add(argument.blf ? "true" : "false");
 				}
-				target.eI("info:attr@name", names);
-				target.eI("info:attr@description", descriptions);
-				target.eI("info:attr@style", styles);
-				target.eI("info:attr@xs:type", types);
-				target.eI("info:attr@other", others);
-				target.eI("info:attr@alias", aliases);
-				target.eI("info:attr@key", keys);
-				target.eI("info:attr@readonly", readOnly);
+				target.SetAttribute("info:attr@name", names);
+				target.SetAttribute("info:attr@description", descriptions);
+				target.SetAttribute("info:attr@style", styles);
+				target.SetAttribute("info:attr@xs:type", types);
+				target.SetAttribute("info:attr@other", others);
+				target.SetAttribute("info:attr@alias", aliases);
+				target.SetAttribute("info:attr@key", keys);
+				target.SetAttribute("info:attr@readonly", readOnly);
 			}
 		}
 

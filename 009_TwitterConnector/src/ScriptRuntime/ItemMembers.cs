@@ -30,13 +30,8 @@ namespace Twitter.Connector
                 attributes.Add(new ItemAttribute(name, value));
         }
 
-        public void eI(string name, string value)
-        {
-            SetAttribute(name, value);
-        }
-
         /// <summary>Sets the values of a list under name; null removes them.</summary>
-        public void eI(string name, ItemList values)
+        public void SetAttribute(string name, ItemList values)
         {
             Remove(name);
             if (values == null)
