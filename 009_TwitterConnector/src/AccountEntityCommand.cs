@@ -65,7 +65,7 @@ internal class AccountEntityCommand: TwitterConnectorBase, ICommand, IResumable
     /// </summary>
     public void SetNextPage(IOperationContext context)
       {
-      context.yL("accountId",accountId);
+      context.SetOutput("accountId",accountId);
       context.Ws();
       }
 

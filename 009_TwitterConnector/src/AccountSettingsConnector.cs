@@ -115,7 +115,7 @@ namespace Twitter.Connector
 		/// account.
 		/// </summary>
 		public void SetNextPage(IOperationContext context) {
-			context.yL("accountId", accountId);
+			context.SetOutput("accountId", accountId);
 	        context.Ws();
 	    }
 	    public void OnResponse(IResultSink<ExecutionContext2> sink) {

@@ -157,13 +157,13 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
           {
           if(!StringHelper.EqualsIgnoreCase(names[n],"json:repeatelementorder"))
             {
-            Connection.yL(names[n],row.GetValue(names[n]));
+            Connection.SetOutput(names[n],row.GetValue(names[n]));
             }
           }
         // Only the last row carries the overflow ids, so the caller can request the remaining
         // entities as the next page.
         if(i == rows.Count()-1 && overflow.Length() > 0)
-          Connection.yL("nextpage", "(" + overflow.ToString() + ")");
+          Connection.SetOutput("nextpage", "(" + overflow.ToString() + ")");
         Connection.Ws();
 
         }
@@ -298,9 +298,9 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
             string name = names[i];
             string[] parts = (string[])values.Get(name);
             if(parts != null)
-              context.yL(name,parts[index]);
+              context.SetOutput(name,parts[index]);
             }
-          context.yL("id",id);
+          context.SetOutput("id",id);
           // Bucket bounds count forward from the window start: with DAY, index 2 covers start+2d
           // through start+3d; otherwise the step is one hour.
           DateTimeValue rowStart = DateTimeValue.B(start);
@@ -315,26 +315,26 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
             rowStart.V(index);
             rowEnd.V(index + 1);
             }
-          context.yL("StartTime",rowStart.ToString());
-          context.yL("EndTime",rowEnd.ToString());
+          context.SetOutput("StartTime",rowStart.ToString());
+          context.SetOutput("EndTime",rowEnd.ToString());
           this.AddEntityColumns(context);
           this.StoreRow();
           }
         }
       else
         {
-        context.yL("StartTime",start);
-        context.yL("EndTime",end);
+        context.SetOutput("StartTime",start);
+        context.SetOutput("EndTime",end);
         this.AddEntityColumns(context);
         this.StoreRow();
         }
       }
     private void AddEntityColumns(IOperationContext context)
       {
-      context.yL("AccountId",accountId);
-      context.yL("Entity",(string)requestParams.Get("entity"));
-      context.yL("Placement",(string)requestParams.Get("placement"));
-      context.yL("Granularity",(string)requestParams.Get("granularity"));
+      context.SetOutput("AccountId",accountId);
+      context.SetOutput("Entity",(string)requestParams.Get("entity"));
+      context.SetOutput("Placement",(string)requestParams.Get("placement"));
+      context.SetOutput("Granularity",(string)requestParams.Get("granularity"));
       }
 
     private void StoreRow()

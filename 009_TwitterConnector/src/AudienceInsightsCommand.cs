@@ -97,11 +97,11 @@ internal class AudienceInsightsCommand: TwitterConnectorBase, ICommand, IResumab
       for(int index = 1; !StringHelper.IsNullOrEmpty(typeName) && !StringHelper.IsNullOrEmpty(percentage); index++)
         {
         for(int i = 0; i < queryPairs.Count(); i++)
-          context.yL(queryPairs.Get(i)[0],queryPairs.Get(i)[1]);
-        context.yL("Category",category);
-        context.yL("Type",typeName);
-        context.yL("Percentage",percentage);
-        context.yL("TypeValue",typeValue);
+          context.SetOutput(queryPairs.Get(i)[0],queryPairs.Get(i)[1]);
+        context.SetOutput("Category",category);
+        context.SetOutput("Type",typeName);
+        context.SetOutput("Percentage",percentage);
+        context.SetOutput("TypeValue",typeValue);
         context.Ws();
         typeName = row.GetValue("results_" + index + "_name");
         percentage = row.GetValue("results_" + index + "_percentage");

@@ -46,7 +46,7 @@ internal class DestroyDirectMessageCommand: TwitterConnectorBase, ICommand
       RequestInfo request = new RequestInfo(input);
       RequestBuilder builder = new RequestBuilder(request);
       ExecuteRequest(builder,request,input,"DELETE",url,parameters,null);
-      Connection.yL("@affectedrows","1");
+      Connection.SetOutput("@affectedrows","1");
       Connection.Ws();
       }
     public string Describe()

@@ -28,8 +28,8 @@ namespace Twitter.Connector {
 
       //if it already has a token, skip the auth provider and assume it knows what it's doing
       if (!StringHelper.IsNullOrEmpty(this.Request.GetValue("token"))) {
-        context.yL("secret_key", this.Request.GetValue("secret_key"));
-        context.yL("access_token", this.Request.GetValue("token"));
+        context.SetOutput("secret_key", this.Request.GetValue("secret_key"));
+        context.SetOutput("access_token", this.Request.GetValue("token"));
         context.Ws();
       } else {
         try {

@@ -103,9 +103,8 @@ namespace Twitter.Connector
         ExecutionContext2 GetRecord();
         ExecutionContext2 CurrentItem();
         /// <summary>Sets a value of the output row.</summary>
-        void yL(string name, string value);
-        void AddOutput(string name, string value);
         void SetOutput(string name, string value);
+        void AddOutput(string name, string value);
         void It(string name, string value, int flags);
         /// <summary>Removes output values whose names match a pattern ("*": all).</summary>
         void WZ(string pattern);
@@ -220,9 +219,8 @@ namespace Twitter.Connector
         public ExecutionContext2 GetOutput() { return output; }
         public ExecutionContext2 GetRecord() { return output; }
         public ExecutionContext2 CurrentItem() { return output; }
-        public void yL(string name, string value) { output.SetValue(name, value); }
-        public void AddOutput(string name, string value) { output.SetValue(name, value); }
         public void SetOutput(string name, string value) { output.SetValue(name, value); }
+        public void AddOutput(string name, string value) { output.SetValue(name, value); }
         public void It(string name, string value, int flags) { output.SetValue(name, value); }
 
         public void WZ(string pattern)

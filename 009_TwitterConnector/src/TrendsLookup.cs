@@ -137,14 +137,14 @@ namespace Twitter.Connector {
                     totalNumber++;
                     // Id is the date plus the running count, e.g. "<date> | 3" for the third
                     // trend.
-                    output.yL("id", output.Wn().GetValue("date") + " | " + totalNumber);
-                    Connection.yL("search_terms", output.Wn().GetValue("query"));
-                    Connection.yL("topic", output.Wn().GetValue("name"));
-                    Connection.yL("country", this.country);
-                    Connection.yL("countryCode", this.countryCode);
-                    Connection.yL("latitude", this.latitude);
-                    Connection.yL("longitude", this.longitude);
-                    Connection.yL("woeid", this.woeid);
+                    output.SetOutput("id", output.Wn().GetValue("date") + " | " + totalNumber);
+                    Connection.SetOutput("search_terms", output.Wn().GetValue("query"));
+                    Connection.SetOutput("topic", output.Wn().GetValue("name"));
+                    Connection.SetOutput("country", this.country);
+                    Connection.SetOutput("countryCode", this.countryCode);
+                    Connection.SetOutput("latitude", this.latitude);
+                    Connection.SetOutput("longitude", this.longitude);
+                    Connection.SetOutput("woeid", this.woeid);
                     output.Ws();
         }
     }

@@ -103,14 +103,14 @@ internal class TwitterAuthCommand : ICommand
                 // returned.
                 if (connector.LastError().Equals("client_credentials"))
                 {
-                    context.yL("access_token", StringHelper.UrlDecode(connector.Callback()));
+                    context.SetOutput("access_token", StringHelper.UrlDecode(connector.Callback()));
                 }
                 else
                 {
-                    context.yL("access_token", connector.Callback());
+                    context.SetOutput("access_token", connector.Callback());
                 }
 
-                context.yL("secret_key", connector.Source());
+                context.SetOutput("secret_key", connector.Source());
                 context.Ws();
             }
             else

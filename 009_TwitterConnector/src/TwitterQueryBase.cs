@@ -192,7 +192,7 @@ namespace Twitter.Connector {
         ExecutionContext2 record = (ExecutionContext2) Rows.Get(rowIndex);
         string[] sourceKeys = this.SourceRecord.WZ();
         for (int keyIndex = 0; keyIndex < sourceKeys.Length; keyIndex++) {
-          this.Context.yL(sourceKeys[keyIndex], this.SourceRecord.GetValue(sourceKeys[keyIndex]));
+          this.Context.SetOutput(sourceKeys[keyIndex], this.SourceRecord.GetValue(sourceKeys[keyIndex]));
         }
 
         string[] recordKeys = record.WZ();
@@ -211,13 +211,13 @@ namespace Twitter.Connector {
           // The continuation is set only while the limit still allows more rows. It carries the
           // running count plus one.
           if (resultsLeft) {
-            this.Context.yL("rows@next", nextPageIdOrCursor + "|" + (chunks + 1));
+            this.Context.SetOutput("rows@next", nextPageIdOrCursor + "|" + (chunks + 1));
           }
 
         }
 
         for (int index = 0; index < names.Count(); index++) {
-          this.Context.yL(names.Get(index), this.Context.GetInput(names.Get(index)));
+          this.Context.SetOutput(names.Get(index), this.Context.GetInput(names.Get(index)));
         }
 
         for (int index = 0; index < recordKeys.Length; index++) {
@@ -240,7 +240,7 @@ namespace Twitter.Connector {
             this.Context.It(key, record.eD(key, 0), 0);
           }
         }
-        this.Context.yL("nextpagetoken", nextPageIdOrCursor);
+        this.Context.SetOutput("nextpagetoken", nextPageIdOrCursor);
 
         // chunks counts both earlier and current rows, so the limit check below includes rows from
         // previous pages.
