@@ -148,7 +148,7 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
       RunQuery(response, "/json/data", builder.j(), this, mappings);
       // Clears the current row so that stale values from the last parsed record do not leak into
       // the emitted rows.
-      Connection.Wn().LH(null);
+      Connection.GetOutput().LH(null);
       for(int i = 0; i < rows.Count(); i++)
         {
         ExecutionContext2 row = rows.Get(i);
@@ -264,11 +264,11 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
     /// </summary>
     public void SetNextPage(IOperationContext context)
       {
-      string start = context.Wn().GetValue("start_time");
-      string end = context.Wn().GetValue("end_time");
+      string start = context.GetOutput().GetValue("start_time");
+      string end = context.GetOutput().GetValue("end_time");
       if(!StringHelper.EqualsIgnoreCase(granularity,"TOTAL"))
         {
-        ExecutionContext2 current = context.Wn();
+        ExecutionContext2 current = context.GetOutput();
         ItemBag values = new ItemBag();
         string[] names = metrics;
         for(int i = 0; i < names.Length; i++)
@@ -340,7 +340,7 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
     private void StoreRow()
       {
       ExecutionContext2 row = Connection.WA();
-      StringHelper.CopyValues(Connection.Wn(),row,false);
+      StringHelper.CopyValues(Connection.GetOutput(),row,false);
       rows.Add(row);
       }
 

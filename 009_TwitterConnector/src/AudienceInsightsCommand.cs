@@ -85,7 +85,7 @@ internal class AudienceInsightsCommand: TwitterConnectorBase, ICommand, IResumab
     public void SetNextPage(IOperationContext context)
       {
       ExecutionContext2 row = context.WA();
-      StringHelper.CopyValues(context.Wn(),row,true);
+      StringHelper.CopyValues(context.GetOutput(),row,true);
       context.WZ("*");
       string category = row.GetValue("repeatelementname");
       string typeName = row.GetValue("results_name");

@@ -104,7 +104,7 @@ namespace Twitter.Connector
                 rows.Add(row);
                 if (emit && context != null)
                 {
-                    context.Wn().SetAttributes(row.i());
+                    context.GetOutput().SetAttributes(row.i());
                     if (resumable != null)
                         resumable.SetNextPage(context);
                     else

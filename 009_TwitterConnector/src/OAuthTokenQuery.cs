@@ -47,7 +47,7 @@ namespace Twitter.Connector {
       // was supplied, Rows stays empty and only the row above is written.
       for (int index = 0; index < Rows.Count(); index++) {
         Item source = (Item) this.Rows.Get(index);
-        Item target = ((RecordAdapter)(object) this.Context.Wn()).B();                    //write a new one
+        Item target = ((RecordAdapter)(object) this.Context.GetOutput()).B();                    //write a new one
         target.SetAttributes(source.i());
         this.Context.Ws();
       }

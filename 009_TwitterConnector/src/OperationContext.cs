@@ -98,7 +98,6 @@ namespace Twitter.Connector
         /// <summary>A new empty record.</summary>
         ExecutionContext2 WA();
         /// <summary>The output row being filled.</summary>
-        ExecutionContext2 Wn();
         ExecutionContext2 GetOutput();
         ExecutionContext2 GetRecord();
         ExecutionContext2 CurrentItem();
@@ -215,7 +214,6 @@ namespace Twitter.Connector
         public ExecutionContext2 GetExecutionContext() { return input; }
         public ExecutionContext2 Attributes() { return input; }
         public ExecutionContext2 WA() { return new RecordAdapter(); }
-        public ExecutionContext2 Wn() { return output; }
         public ExecutionContext2 GetOutput() { return output; }
         public ExecutionContext2 GetRecord() { return output; }
         public ExecutionContext2 CurrentItem() { return output; }
@@ -337,7 +335,7 @@ namespace Twitter.Connector
         public void Lx(IOperationContext context)
         {
             ExecutionContext2 row = rows[index++];
-            context.Wn().SetAttributes(row.i());
+            context.GetOutput().SetAttributes(row.i());
             context.Ws();
         }
 

@@ -128,18 +128,18 @@ namespace Twitter.Connector {
         {
           // Only the first lookup row is used; later rows are ignored once woeid is set.
           if (StringHelper.IsNullOrEmpty(this.woeid)) {//If we have no woeid go close the closest column and get it from the closest table
-            this.country = output.Wn().GetValue("country");
-            this.countryCode = output.Wn().GetValue("countrycode");
-            this.woeid = output.Wn().GetValue("woeid");
+            this.country = output.GetOutput().GetValue("country");
+            this.countryCode = output.GetOutput().GetValue("countrycode");
+            this.woeid = output.GetOutput().GetValue("woeid");
              }
         }else if (which == WHICH_TREND)
         {
                     totalNumber++;
                     // Id is the date plus the running count, e.g. "<date> | 3" for the third
                     // trend.
-                    output.SetOutput("id", output.Wn().GetValue("date") + " | " + totalNumber);
-                    Connection.SetOutput("search_terms", output.Wn().GetValue("query"));
-                    Connection.SetOutput("topic", output.Wn().GetValue("name"));
+                    output.SetOutput("id", output.GetOutput().GetValue("date") + " | " + totalNumber);
+                    Connection.SetOutput("search_terms", output.GetOutput().GetValue("query"));
+                    Connection.SetOutput("topic", output.GetOutput().GetValue("name"));
                     Connection.SetOutput("country", this.country);
                     Connection.SetOutput("countryCode", this.countryCode);
                     Connection.SetOutput("latitude", this.latitude);

@@ -133,7 +133,7 @@ namespace Twitter.Connector
                 ids[i] = JsonReader.ValueAt(JsonReader.Parse(response), "/json/media_id_string");
             }
             foreach (string id in ids)
-                Connection.Wn().SetValue("MediaId#", id);
+                Connection.GetOutput().SetValue("MediaId#", id);
             Connection.Ws();
         }
     }

@@ -108,7 +108,7 @@ namespace Twitter.Connector {
     /// and would repeat that row; a missing id becomes 0 and yields -1.
     /// </summary>
     public void SetNextPage(IOperationContext output) {
-                output.Wn().SetValue("nextpage", (StringHelper.ParseInt64(output.Wn().GetValue("id"), 0L) - 1L).ToString());
+                output.GetOutput().SetValue("nextpage", (StringHelper.ParseInt64(output.GetOutput().GetValue("id"), 0L) - 1L).ToString());
                 output.Ws();
         }
     public void OnResponse(IResultSink<ExecutionContext2> e) {
