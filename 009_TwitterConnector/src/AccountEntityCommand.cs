@@ -30,7 +30,7 @@ internal class AccountEntityCommand: TwitterConnectorBase, ICommand, IResumable
       Connection = context;
       try
         {
-        this.QueryEntities(Connection.Wu());
+        this.QueryEntities(Connection.GetExecutionContext());
       } catch(Exception ex) {
       throw new ApiException(StringHelper.GetMessage(ex));}
 

@@ -10,7 +10,7 @@ namespace Twitter.Connector
 		public void Execute(IOperationContext context) {
 			Connection = context;
 			try {
-				this.LoadSettings(Connection.Wu());
+				this.LoadSettings(Connection.GetExecutionContext());
 			} catch(Exception ex) {
 				throw new ApiException(StringHelper.GetMessage(ex));
 			}
@@ -56,7 +56,7 @@ namespace Twitter.Connector
 		public void Execute(IOperationContext context) {
 			Connection = context;
 			try {
-				LoadAccounts(Connection.Wu());
+				LoadAccounts(Connection.GetExecutionContext());
 			} catch(Exception ex) {
 				throw new ApiException(StringHelper.GetMessage(ex));
 			}
@@ -89,7 +89,7 @@ namespace Twitter.Connector
 		public void Execute(IOperationContext context) {
 			Connection = context;
 			try {
-				this.LoadAudiences(Connection.Wu());
+				this.LoadAudiences(Connection.GetExecutionContext());
 			} catch(Exception ex) {
 				throw new ApiException(StringHelper.GetMessage(ex));
 			}

@@ -34,7 +34,7 @@ internal class AudienceInsightsCommand: TwitterConnectorBase, ICommand, IResumab
       Connection = context;
       try
         {
-        QueryInsights(Connection.Wu());
+        QueryInsights(Connection.GetExecutionContext());
       } catch(Exception ex) {
       throw new ApiException(StringHelper.GetMessage(ex));}
 

@@ -25,7 +25,7 @@ internal class DestroyDirectMessageCommand: TwitterConnectorBase, ICommand
       Connection = context;
       try
         {
-        this.DestroyMessage(Connection.Wu());
+        this.DestroyMessage(Connection.GetExecutionContext());
       } catch(Exception ex) {
       throw new ApiException(StringHelper.GetMessage(ex));}
 

@@ -25,7 +25,7 @@ internal class GetDirectMessageCommand: TwitterConnectorBase, ICommand
       Connection = context;
       try
         {
-        this.GetMessage(Connection.Wu());
+        this.GetMessage(Connection.GetExecutionContext());
       } catch(Exception ex) {
       throw new ApiException(StringHelper.GetMessage(ex));}
 

@@ -25,7 +25,7 @@ internal class ListDirectMessagesCommand: TwitterConnectorBase, ICommand, IResum
       Connection = context;
       try
         {
-        this.ListMessages(Connection.Wu());
+        this.ListMessages(Connection.GetExecutionContext());
       } catch(Exception ex) {
       throw new ApiException(StringHelper.GetMessage(ex));}
 

@@ -135,7 +135,7 @@ namespace Twitter.Connector
             string basic = Convert.ToBase64String(Encoding.UTF8.GetBytes(
                 TwitterConnectorBase.UrlEncode(context.GetInput("oauth_client_id")) + ":" + TwitterConnectorBase.UrlEncode(context.GetInput("oauth_client_secret"))));
             ExecutionContext2 settings = context.WA();
-            StringHelper.CopyValues(context.Wu(), settings, true);
+            StringHelper.CopyValues(context.GetExecutionContext(), settings, true);
             settings.SetValue("authorization", "Basic " + basic);
             RequestInfo info = new RequestInfo(settings);
             RequestBuilder builder = new RequestBuilder(info);
@@ -157,7 +157,7 @@ namespace Twitter.Connector
         private static string Post(TwitterConnector connector, IOperationContext context, string url, ItemBag parameters)
         {
             ExecutionContext2 settings = context.WA();
-            StringHelper.CopyValues(context.Wu(), settings, true);
+            StringHelper.CopyValues(context.GetExecutionContext(), settings, true);
             RequestInfo info = new RequestInfo(settings);
             RequestBuilder builder = new RequestBuilder(info);
             try

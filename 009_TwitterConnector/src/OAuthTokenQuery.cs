@@ -13,7 +13,7 @@ namespace Twitter.Connector {
     public void Execute(IOperationContext context) {
       this.Context = context;
       this.Request = context.WA();
-      StringHelper.CopyValues(context.Wu(), this.Request, false);
+      StringHelper.CopyValues(context.GetExecutionContext(), this.Request, false);
       ConnectionHelper.ApplyConnectionSettings(context, this.Request);
 
       //normalize the callback url

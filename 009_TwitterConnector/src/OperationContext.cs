@@ -92,7 +92,6 @@ namespace Twitter.Connector
         /// <summary>The input value at index under name, or "".</summary>
         string yW(string name, int index);
         /// <summary>The input record.</summary>
-        ExecutionContext2 Wu();
         ExecutionContext2 GetExecutionContext();
         ExecutionContext2 Attributes();
         /// <summary>A new empty record.</summary>
@@ -210,7 +209,6 @@ namespace Twitter.Connector
         public int WO(string name) { return input.LF(name); }
         public int Count(string name) { return input.LF(name); }
         public string yW(string name, int index) { return input.eD(name, index) ?? ""; }
-        public ExecutionContext2 Wu() { return input; }
         public ExecutionContext2 GetExecutionContext() { return input; }
         public ExecutionContext2 Attributes() { return input; }
         public ExecutionContext2 WA() { return new RecordAdapter(); }

@@ -26,7 +26,7 @@ internal class SendDirectMessageCommand: TwitterConnectorBase, ICommand
         Connection = context;
       try
         {
-        this.SendMessage(Connection.Wu());
+        this.SendMessage(Connection.GetExecutionContext());
       } catch(Exception ex) {
       throw new ApiException(StringHelper.GetMessage(ex));}
 
@@ -55,7 +55,7 @@ internal class SendDirectMessageCommand: TwitterConnectorBase, ICommand
       // file path is given.
       if(!StringHelper.IsNullOrEmpty(Connection.GetInput("MediaFilePath")))
         {
-        ExecutionContext2[] uploads = Connection.Ie(new MediaUploadEndpoint(),Connection.Wu(),null);
+        ExecutionContext2[] uploads = Connection.Ie(new MediaUploadEndpoint(),Connection.GetExecutionContext(),null);
         if(!StringHelper.IsNullOrEmpty(uploads[0].GetValue("MediaId")))
           {
           mediaId = uploads[0].GetValue("MediaId");

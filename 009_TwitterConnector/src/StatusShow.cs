@@ -11,7 +11,7 @@ namespace Twitter.Connector {
         public void Execute(IOperationContext axdecoratorDataContext) {
       this.Connection = axdecoratorDataContext;
       try {
-        this.ShowStatus(this.Connection.Wu());
+        this.ShowStatus(this.Connection.GetExecutionContext());
       }
       catch (Exception ex) {
                 // Any failure, including a missing id, surfaces as an ApiException built from the

@@ -11,7 +11,7 @@ namespace Twitter.Connector {
     public void Execute(IOperationContext axdecoratorDataContext) {
       this.Connection = axdecoratorDataContext;
       try {
-        this.UpdateStatus(this.Connection.Wu());
+        this.UpdateStatus(this.Connection.GetExecutionContext());
       }
       catch (Exception ex) {
                 throw new ApiException(StringHelper.GetMessage(ex));
@@ -75,7 +75,7 @@ namespace Twitter.Connector {
                 if (this.Connection.WO("MediaFilePath") > 0)
                 {
                         //proccess all rows for arrays that have the media file paths in them.
-                        ExecutionContext2[] dataArray = this.Connection.Ie(new MediaUploadEndpoint(), this.Connection.Wu(), null);
+                        ExecutionContext2[] dataArray = this.Connection.Ie(new MediaUploadEndpoint(), this.Connection.GetExecutionContext(), null);
                         //Merge all results into a single upload
                         for (int i = 1; i <= dataArray[0].LF("MediaId"); i++)
                         {

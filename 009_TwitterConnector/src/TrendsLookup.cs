@@ -30,7 +30,7 @@ namespace Twitter.Connector {
     public void Execute(IOperationContext axdecoratorDataContext) {
       this.Connection = axdecoratorDataContext;
       try {
-        this.GetTrends(this.Connection.Wu());
+        this.GetTrends(this.Connection.GetExecutionContext());
       }
       catch (Exception ex) {
                 throw new ApiException(StringHelper.GetMessage(ex));

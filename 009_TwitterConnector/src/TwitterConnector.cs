@@ -282,7 +282,7 @@ namespace Twitter.Connector
         {
             ExecutionContext2 settings = new RecordAdapter();
             if (context != null)
-                StringHelper.CopyValues(context.Wu(), settings, true);
+                StringHelper.CopyValues(context.GetExecutionContext(), settings, true);
             StringHelper.CopyValues(info.Record(), settings, true);
             return settings;
         }

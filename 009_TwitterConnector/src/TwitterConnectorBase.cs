@@ -243,7 +243,7 @@ namespace Twitter.Connector
 		/// that produces is raised as a 500 connector error.
 		/// </summary>
 		protected internal void VerifyResponse(string source, string response) {
-			HttpClientRequest request = new HttpClientRequest(source, new RequestInfo(Connection.Wu()));
+			HttpClientRequest request = new HttpClientRequest(source, new RequestInfo(Connection.GetExecutionContext()));
 			request.E(true);
 			request.M(StringHelper.GetUtf8Bytes(response));
 			
@@ -357,7 +357,7 @@ namespace Twitter.Connector
 					// Runs the ads accounts listing with the current execution context; an empty
 					// result cannot yield an id, so the operation fails and asks for the property
 					// instead.
-					ExecutionContext2[] accounts = context.yv(new AdsAccountsConnector(), Connection.Wu());
+					ExecutionContext2[] accounts = context.yv(new AdsAccountsConnector(), Connection.GetExecutionContext());
 
 					bool none = accounts.Length == 0;
 					if (none) {

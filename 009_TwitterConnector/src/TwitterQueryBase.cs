@@ -50,7 +50,7 @@ namespace Twitter.Connector {
         Parameters = (EvdeFen.Sql.QueryParameterCollection) context.LR("parameters");
 
         this.Request = context.WA();
-        StringHelper.CopyValues(context.Wu(), this.Request, false);
+        StringHelper.CopyValues(context.GetExecutionContext(), this.Request, false);
         // Error paths and codes must be set on the request before any call, so that service errors
         // are recognised.
         StringHelper.SetErrorPaths(this.Request, ErrorPaths.ErrorMessagePaths, ErrorPaths.ErrorCodePaths, ErrorPaths.DuplicateErrorCodePaths, ErrorPaths.UnavailableCodes, "EQUALS");

@@ -11,7 +11,7 @@ namespace Twitter.Connector {
     public void Execute(IOperationContext axdecoratorDataContext) {
       this.Connection = axdecoratorDataContext;
       try {
-        this.GetTimeline(this.Connection.Wu());
+        this.GetTimeline(this.Connection.GetExecutionContext());
       }
       catch (Exception ex) {
                 throw new ApiException(StringHelper.GetMessage(ex));
