@@ -66,7 +66,7 @@ internal class AccountEntityCommand: TwitterConnectorBase, ICommand, IResumable
     public void SetNextPage(IOperationContext context)
       {
       context.SetOutput("accountId",accountId);
-      context.Ws();
+      context.Next();
       }
 
     public void OnResponse(IResultSink<ExecutionContext2> results)

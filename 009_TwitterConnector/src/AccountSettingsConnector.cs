@@ -116,7 +116,7 @@ namespace Twitter.Connector
 		/// </summary>
 		public void SetNextPage(IOperationContext context) {
 			context.SetOutput("accountId", accountId);
-	        context.Ws();
+	        context.Next();
 	    }
 	    public void OnResponse(IResultSink<ExecutionContext2> sink) {
 	    }

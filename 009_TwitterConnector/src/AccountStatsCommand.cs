@@ -164,7 +164,7 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
         // entities as the next page.
         if(i == rows.Count()-1 && overflow.Length() > 0)
           Connection.SetOutput("nextpage", "(" + overflow.ToString() + ")");
-        Connection.Ws();
+        Connection.Next();
 
         }
       }

@@ -102,7 +102,7 @@ internal class AudienceInsightsCommand: TwitterConnectorBase, ICommand, IResumab
         context.SetOutput("Type",typeName);
         context.SetOutput("Percentage",percentage);
         context.SetOutput("TypeValue",typeValue);
-        context.Ws();
+        context.Next();
         typeName = row.GetValue("results_" + index + "_name");
         percentage = row.GetValue("results_" + index + "_percentage");
         }

@@ -47,7 +47,7 @@ internal class DestroyDirectMessageCommand: TwitterConnectorBase, ICommand
       RequestBuilder builder = new RequestBuilder(request);
       ExecuteRequest(builder,request,input,"DELETE",url,parameters,null);
       Connection.SetOutput("@affectedrows","1");
-      Connection.Ws();
+      Connection.Next();
       }
     public string Describe()
       {

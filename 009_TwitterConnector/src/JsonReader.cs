@@ -108,7 +108,7 @@ namespace Twitter.Connector
                     if (resumable != null)
                         resumable.SetNextPage(context);
                     else
-                        context.Ws();
+                        context.Next();
                 }
             }
             if (emit && resumable != null)

@@ -89,7 +89,7 @@ internal class ListDirectMessagesCommand: TwitterConnectorBase, ICommand, IResum
 
     public void SetNextPage(IOperationContext context)
       {
-      context.Ws();
+      context.Next();
       }
 
     public void OnResponse(IResultSink<ExecutionContext2> results)

@@ -30,7 +30,7 @@ namespace Twitter.Connector {
       if (!StringHelper.IsNullOrEmpty(this.Request.GetValue("token"))) {
         context.SetOutput("secret_key", this.Request.GetValue("secret_key"));
         context.SetOutput("access_token", this.Request.GetValue("token"));
-        context.Ws();
+        context.Next();
       } else {
         try {
           // The auth command reads token and secret_key, so the authtoken and authkey inputs are
@@ -49,7 +49,7 @@ namespace Twitter.Connector {
         Item source = (Item) this.Rows.Get(index);
         Item target = ((RecordAdapter)(object) this.Context.GetOutput()).B();                    //write a new one
         target.SetAttributes(source.i());
-        this.Context.Ws();
+        this.Context.Next();
       }
     }
 

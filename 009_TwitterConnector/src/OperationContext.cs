@@ -107,7 +107,6 @@ namespace Twitter.Connector
         /// <summary>Removes output values whose names match a pattern ("*": all).</summary>
         void WZ(string pattern);
         /// <summary>Emits the output row and starts a new one.</summary>
-        void Ws();
         void Next();
         void Flush();
         void Close();
@@ -229,7 +228,7 @@ namespace Twitter.Connector
             output.LH(pattern);
         }
 
-        public void Ws()
+        public void Next()
         {
             ExecutionContext2 row = output;
             output = new RecordAdapter();
@@ -238,9 +237,8 @@ namespace Twitter.Connector
                 receiver.ReceiveRow(row);
         }
 
-        public void Next() { Ws(); }
-        public void Flush() { Ws(); }
-        public void Close() { Ws(); }
+        public void Flush() { Next(); }
+        public void Close() { Next(); }
 
         public object LR(string name)
         {
@@ -287,7 +285,7 @@ namespace Twitter.Connector
             foreach (ExecutionContext2 row in child.GetRows())
             {
                 output.SetAttributes(row.i());
-                Ws();
+                Next();
             }
         }
 
@@ -334,7 +332,7 @@ namespace Twitter.Connector
         {
             ExecutionContext2 row = rows[index++];
             context.GetOutput().SetAttributes(row.i());
-            context.Ws();
+            context.Next();
         }
 
         public void LZ(int timeout) { this.timeout = timeout; }

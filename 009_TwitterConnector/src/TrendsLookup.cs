@@ -145,7 +145,7 @@ namespace Twitter.Connector {
                     Connection.SetOutput("latitude", this.latitude);
                     Connection.SetOutput("longitude", this.longitude);
                     Connection.SetOutput("woeid", this.woeid);
-                    output.Ws();
+                    output.Next();
         }
     }
 

@@ -111,7 +111,7 @@ internal class TwitterAuthCommand : ICommand
                 }
 
                 context.SetOutput("secret_key", connector.Source());
-                context.Ws();
+                context.Next();
             }
             else
             {

@@ -423,7 +423,7 @@ namespace Twitter.Connector{
         // Each row from a write counts as one affected row.
         if (this.statementType == EvdeFen.Sql.StatementType.INSERT || this.statementType == EvdeFen.Sql.StatementType.UPDATE || this.statementType == EvdeFen.Sql.StatementType.DELETE) {
           this.Context.SetOutput("@affectedrows", "1");
-          this.Context.Ws();
+          this.Context.Next();
         }
         this.Rows.Add(row);
       }

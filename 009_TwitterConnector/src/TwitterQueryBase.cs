@@ -245,7 +245,7 @@ namespace Twitter.Connector {
         // chunks counts both earlier and current rows, so the limit check below includes rows from
         // previous pages.
         chunks++;
-        this.Context.Ws();
+        this.Context.Next();
 
         if (this.RowLimit > 0 && chunks >= this.RowLimit)
           break;

@@ -134,7 +134,7 @@ namespace Twitter.Connector
             }
             foreach (string id in ids)
                 Connection.GetOutput().SetValue("MediaId#", id);
-            Connection.Ws();
+            Connection.Next();
         }
     }
 }

@@ -109,7 +109,7 @@ namespace Twitter.Connector {
     /// </summary>
     public void SetNextPage(IOperationContext output) {
                 output.GetOutput().SetValue("nextpage", (StringHelper.ParseInt64(output.GetOutput().GetValue("id"), 0L) - 1L).ToString());
-                output.Ws();
+                output.Next();
         }
     public void OnResponse(IResultSink<ExecutionContext2> e) {
     } 
