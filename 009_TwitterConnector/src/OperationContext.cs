@@ -87,7 +87,6 @@ namespace Twitter.Connector
         string Get(string name);
         string Get(string name, int index);
         /// <summary>The number of input values under name.</summary>
-        int WO(string name);
         int Count(string name);
         /// <summary>The input value at index under name, or "".</summary>
         string yW(string name, int index);
@@ -205,7 +204,6 @@ namespace Twitter.Connector
         public string GetInput(string name) { return input.GetValue(name); }
         public string Get(string name) { return input.GetValue(name); }
         public string Get(string name, int index) { return input.eD(name, index) ?? ""; }
-        public int WO(string name) { return input.LF(name); }
         public int Count(string name) { return input.LF(name); }
         public string yW(string name, int index) { return input.eD(name, index) ?? ""; }
         public ExecutionContext2 GetExecutionContext() { return input; }

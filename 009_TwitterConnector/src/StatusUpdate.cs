@@ -72,7 +72,7 @@ namespace Twitter.Connector {
                 string media_ids = "";
 
                 //If there is a "Media" section in a multi-section output page
-                if (this.Connection.WO("MediaFilePath") > 0)
+                if (this.Connection.Count("MediaFilePath") > 0)
                 {
                         //proccess all rows for arrays that have the media file paths in them.
                         ExecutionContext2[] dataArray = this.Connection.Ie(new MediaUploadEndpoint(), this.Connection.GetExecutionContext(), null);
@@ -95,15 +95,15 @@ namespace Twitter.Connector {
                 {
                         // Without a MediaFilePath section, ids come from the MediaId values
                         // already on the input.
-                        if (this.Connection.WO("MediaId") > 0)//CS2
+                        if (this.Connection.Count("MediaId") > 0)//CS2
                         {
                                 // At most 4 ids are accepted here; more throws before any request
                                 // is sent.
-                                if (this.Connection.WO("MediaId") <= 4)//CS2
+                                if (this.Connection.Count("MediaId") <= 4)//CS2
                                 {
                                         // Index runs from 0 to count-1, unlike the 1-based
                                         // MediaId#i names used above.
-                                        for (int i = 0; i < this.Connection.WO("MediaId"); i++)
+                                        for (int i = 0; i < this.Connection.Count("MediaId"); i++)
                                         {
                                                 string mediaStr = this.Connection.yW("MediaId", i);
                                                 //If we are on our second or greater iteration add a comma for the delimiter

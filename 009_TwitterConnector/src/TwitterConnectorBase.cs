@@ -287,13 +287,13 @@ namespace Twitter.Connector
 		
 			// The xpaths and names lists are read by the same index, so both lists must be the
 			// same length and in the same order.
-			for (int index = 0; index < Connection.WO("aggregatexpaths"); index++) {
+			for (int index = 0; index < Connection.Count("aggregatexpaths"); index++) {
 				aggregates.Add(path + Connection.yW("aggregatexpaths", index), Connection.yW("aggregatenames", index));
 			}
 			
 			ItemBag elementMap = new ItemBag();
 		
-			for (int index = 0; index < Connection.WO("elementmapxpaths"); index++) {
+			for (int index = 0; index < Connection.Count("elementmapxpaths"); index++) {
 				elementMap.Add(path + Connection.yW("elementmapxpaths", index), Connection.yW("elementmapnames", index));
 			}
 			reader.C(source);

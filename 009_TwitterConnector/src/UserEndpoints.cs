@@ -122,7 +122,7 @@ namespace Twitter.Connector
         protected override void Process(ExecutionContext2 info)
         {
             ConfigureAuthentication();
-            string[] ids = new string[Connection.WO("MediaFilePath")];
+            string[] ids = new string[Connection.Count("MediaFilePath")];
             for (int i = 0; i < ids.Length; i++)
             {
                 ItemBag parameters = new ItemBag();
