@@ -85,11 +85,10 @@ namespace Twitter.Connector
         /// <summary>The first input value under name, or "".</summary>
         string GetInput(string name);
         string Get(string name);
-        string Get(string name, int index);
         /// <summary>The number of input values under name.</summary>
         int Count(string name);
         /// <summary>The input value at index under name, or "".</summary>
-        string yW(string name, int index);
+        string Get(string name, int index);
         /// <summary>The input record.</summary>
         ExecutionContext2 GetExecutionContext();
         ExecutionContext2 Attributes();
@@ -203,9 +202,8 @@ namespace Twitter.Connector
 
         public string GetInput(string name) { return input.GetValue(name); }
         public string Get(string name) { return input.GetValue(name); }
-        public string Get(string name, int index) { return input.eD(name, index) ?? ""; }
         public int Count(string name) { return input.LF(name); }
-        public string yW(string name, int index) { return input.eD(name, index) ?? ""; }
+        public string Get(string name, int index) { return input.eD(name, index) ?? ""; }
         public ExecutionContext2 GetExecutionContext() { return input; }
         public ExecutionContext2 Attributes() { return input; }
         public ExecutionContext2 WA() { return new RecordAdapter(); }

@@ -105,7 +105,7 @@ namespace Twitter.Connector {
                                         // MediaId#i names used above.
                                         for (int i = 0; i < this.Connection.Count("MediaId"); i++)
                                         {
-                                                string mediaStr = this.Connection.yW("MediaId", i);
+                                                string mediaStr = this.Connection.Get("MediaId", i);
                                                 //If we are on our second or greater iteration add a comma for the delimiter
                                                 if (!StringHelper.IsNullOrEmpty(media_ids))
                                                 {

@@ -288,13 +288,13 @@ namespace Twitter.Connector
 			// The xpaths and names lists are read by the same index, so both lists must be the
 			// same length and in the same order.
 			for (int index = 0; index < Connection.Count("aggregatexpaths"); index++) {
-				aggregates.Add(path + Connection.yW("aggregatexpaths", index), Connection.yW("aggregatenames", index));
+				aggregates.Add(path + Connection.Get("aggregatexpaths", index), Connection.Get("aggregatenames", index));
 			}
 			
 			ItemBag elementMap = new ItemBag();
 		
 			for (int index = 0; index < Connection.Count("elementmapxpaths"); index++) {
-				elementMap.Add(path + Connection.yW("elementmapxpaths", index), Connection.yW("elementmapnames", index));
+				elementMap.Add(path + Connection.Get("elementmapxpaths", index), Connection.Get("elementmapnames", index));
 			}
 			reader.C(source);
 			reader.w(aggregates);

@@ -126,7 +126,7 @@ namespace Twitter.Connector
             for (int i = 0; i < ids.Length; i++)
             {
                 ItemBag parameters = new ItemBag();
-                parameters.Add("media_data", Convert.ToBase64String(File.ReadAllBytes(Connection.yW("MediaFilePath", i))));
+                parameters.Add("media_data", Convert.ToBase64String(File.ReadAllBytes(Connection.Get("MediaFilePath", i))));
                 RequestInfo request = new RequestInfo(info);
                 RequestBuilder builder = new RequestBuilder(request);
                 string response = ExecuteRequest(builder, request, info, "POST", "https://upload.twitter.com/1.1/media/upload.json", parameters, null);
