@@ -339,7 +339,7 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
 
     private void StoreRow()
       {
-      ExecutionContext2 row = Connection.WA();
+      ExecutionContext2 row = Connection.NewRecord();
       StringHelper.CopyValues(Connection.GetOutput(),row,false);
       rows.Add(row);
       }

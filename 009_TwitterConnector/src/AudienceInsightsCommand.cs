@@ -84,7 +84,7 @@ internal class AudienceInsightsCommand: TwitterConnectorBase, ICommand, IResumab
       }
     public void SetNextPage(IOperationContext context)
       {
-      ExecutionContext2 row = context.WA();
+      ExecutionContext2 row = context.NewRecord();
       StringHelper.CopyValues(context.GetOutput(),row,true);
       context.WZ("*");
       string category = row.GetValue("repeatelementname");

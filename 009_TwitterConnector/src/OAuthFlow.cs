@@ -134,7 +134,7 @@ namespace Twitter.Connector
             string tokenUrl = connector.ConsumerKey();
             string basic = Convert.ToBase64String(Encoding.UTF8.GetBytes(
                 TwitterConnectorBase.UrlEncode(context.GetInput("oauth_client_id")) + ":" + TwitterConnectorBase.UrlEncode(context.GetInput("oauth_client_secret"))));
-            ExecutionContext2 settings = context.WA();
+            ExecutionContext2 settings = context.NewRecord();
             StringHelper.CopyValues(context.GetExecutionContext(), settings, true);
             settings.SetValue("authorization", "Basic " + basic);
             RequestInfo info = new RequestInfo(settings);
@@ -156,7 +156,7 @@ namespace Twitter.Connector
 
         private static string Post(TwitterConnector connector, IOperationContext context, string url, ItemBag parameters)
         {
-            ExecutionContext2 settings = context.WA();
+            ExecutionContext2 settings = context.NewRecord();
             StringHelper.CopyValues(context.GetExecutionContext(), settings, true);
             RequestInfo info = new RequestInfo(settings);
             RequestBuilder builder = new RequestBuilder(info);

@@ -12,7 +12,7 @@ namespace Twitter.Connector {
     /// <summary>Gets the OAuth token and writes it to the context.</summary>
     public void Execute(IOperationContext context) {
       this.Context = context;
-      this.Request = context.WA();
+      this.Request = context.NewRecord();
       StringHelper.CopyValues(context.GetExecutionContext(), this.Request, false);
       ConnectionHelper.ApplyConnectionSettings(context, this.Request);
 

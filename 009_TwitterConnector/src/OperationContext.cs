@@ -93,7 +93,7 @@ namespace Twitter.Connector
         ExecutionContext2 GetExecutionContext();
         ExecutionContext2 Attributes();
         /// <summary>A new empty record.</summary>
-        ExecutionContext2 WA();
+        ExecutionContext2 NewRecord();
         /// <summary>The output row being filled.</summary>
         ExecutionContext2 GetOutput();
         ExecutionContext2 GetRecord();
@@ -206,7 +206,7 @@ namespace Twitter.Connector
         public string Get(string name, int index) { return input.eD(name, index) ?? ""; }
         public ExecutionContext2 GetExecutionContext() { return input; }
         public ExecutionContext2 Attributes() { return input; }
-        public ExecutionContext2 WA() { return new RecordAdapter(); }
+        public ExecutionContext2 NewRecord() { return new RecordAdapter(); }
         public ExecutionContext2 GetOutput() { return output; }
         public ExecutionContext2 GetRecord() { return output; }
         public ExecutionContext2 CurrentItem() { return output; }

@@ -53,7 +53,7 @@ namespace Twitter.Connector{
           throw ErrorMessages.CreateException("500", "SearchTerms must be specified.", new object[0]);
         }
       }
-      base.SourceRecord = base.Context.WA();
+      base.SourceRecord = base.Context.NewRecord();
       // A '*' in pseudocolumns asks for every input to be copied onto the source record.
       if (!StringHelper.IsNullOrEmpty(context.GetInput("pseudocolumns")) && context.GetInput("pseudocolumns").IndexOf('*') != -1) {
         ConnectionHelper.CopyDefaultSettings(base.SourceRecord, base.Context);
@@ -294,14 +294,14 @@ namespace Twitter.Connector{
           // properties to sign it.
           this.Request.SetValue("user", "");
           this.Request.SetValue("password", "");
-          ((ContextWrapper)this.Context).Z(CreateOperation(this.OperationName), this.Request, (IRowReceiver)this, this.Context.WA());
+          ((ContextWrapper)this.Context).Z(CreateOperation(this.OperationName), this.Request, (IRowReceiver)this, this.Context.NewRecord());
           Execute();
         }
       }
       private void RunSelect() {
         StringCollection<string> reflectedColumns = new StringCollection<string>();
         ItemBag columnMap = new ItemBag();
-        ExecutionContext2 record = this.Context.WA();
+        ExecutionContext2 record = this.Context.NewRecord();
         record.SetValue("query:table", this.Query.GetStatement().GetTableName());
         // Tags the source record with the table and connection object so the operation can read
         // them from it.
@@ -313,7 +313,7 @@ namespace Twitter.Connector{
         this.Request.SetValue("user", "");
         this.Request.SetValue("password", "");
         this.Request.SetValue("ispremiumtwitter", this.Connection.GetConnectionProperty("ispremiumtwitter"));
-        ((ContextWrapper)this.Context).Z(CreateOperation(this.OperationName), this.Request, (IRowReceiver)this, this.Context.WA());
+        ((ContextWrapper)this.Context).Z(CreateOperation(this.OperationName), this.Request, (IRowReceiver)this, this.Context.NewRecord());
         // Pages through results using the column map and the reflected columns built above.
         FetchPages(columnMap, reflectedColumns);
       }

@@ -49,7 +49,7 @@ namespace Twitter.Connector {
         Query = (EvdeFen.Sql.SqlParser) context.LR("query");
         Parameters = (EvdeFen.Sql.QueryParameterCollection) context.LR("parameters");
 
-        this.Request = context.WA();
+        this.Request = context.NewRecord();
         StringHelper.CopyValues(context.GetExecutionContext(), this.Request, false);
         // Error paths and codes must be set on the request before any call, so that service errors
         // are recognised.
