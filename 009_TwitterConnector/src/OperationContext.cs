@@ -109,7 +109,7 @@ namespace Twitter.Connector
         void Flush();
         void Close();
         /// <summary>An object of the run: "connection", "query", "parameters", "statestore".</summary>
-        object LR(string name);
+        object GetObject(string name);
         /// <summary>Runs command on input, handing each emitted row to receiver.</summary>
         void IR(ICommand command, ExecutionContext2 input, IRowReceiver receiver);
         /// <summary>Runs command on input and returns the emitted rows.</summary>
@@ -146,7 +146,7 @@ namespace Twitter.Connector
                     SetObject(name, context.GetObject(name));
         }
 
-        /// <summary>The objects of a run the part's operations read (LR).</summary>
+        /// <summary>The objects of a run the part's operations read (GetObject).</summary>
         internal static readonly string[] ObjectNames = { "connection", "statestore", "query", "parameters" };
 
         /// <summary>An item as the record an operation reads its inputs from.</summary>
@@ -188,7 +188,7 @@ namespace Twitter.Connector
             this.receiver = receiver;
         }
 
-        /// <summary>Sets an object of the run, read back through LR.</summary>
+        /// <summary>Sets an object of the run, read back through GetObject.</summary>
         public void SetObject(string name, object value)
         {
             objects[name] = value;
@@ -236,7 +236,7 @@ namespace Twitter.Connector
         public void Flush() { Next(); }
         public void Close() { Next(); }
 
-        public object LR(string name)
+        public object GetObject(string name)
         {
             object value;
             return objects.TryGetValue(name, out value) ? value : null;

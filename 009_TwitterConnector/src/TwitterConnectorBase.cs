@@ -346,7 +346,7 @@ namespace Twitter.Connector
 			if (!missing) {
 				accountId = context.GetInput("accountId");
 			} else {
-				IStateStore store = ((ConnectionInfo)context.LR("connection")).oo();
+				IStateStore store = ((ConnectionInfo)context.GetObject("connection")).oo();
 
 				IValueHolder cached = store.yL("accountId");
 				

@@ -29,7 +29,7 @@ namespace Twitter.Connector {
     /// The response list is cleared afterwards, so the handler can be reused.
     /// </summary>
     public void PersistTokens(IOperationContext context, ExecutionContext2 request, string authMode) {
-      ConnectionInfo connection = (ConnectionInfo) context.LR("connection");
+      ConnectionInfo connection = (ConnectionInfo) context.GetObject("connection");
       request.SetValue("authmode", authMode);
       request.SetValue("user", connection.GetConnectionProperty("user"));
       request.SetValue("password", connection.GetConnectionProperty("password"));

@@ -106,7 +106,7 @@ namespace Twitter.Connector{
         }
 
         try {
-          IStateStore store = (IStateStore)base.Context.LR("statestore");
+          IStateStore store = (IStateStore)base.Context.GetObject("statestore");
           StreamHolder holder = (StreamHolder)store.yL("iterator");
           // An existing stream with no rows@next token means the caller is not asking for the next
           // page, so nothing is polled.

@@ -45,9 +45,9 @@ namespace Twitter.Connector {
         this.Context = context;
         this.SqlOptions = new FilterTranslator();
 
-        this.Connection = (ConnectionInfo) context.LR("connection");
-        Query = (EvdeFen.Sql.SqlParser) context.LR("query");
-        Parameters = (EvdeFen.Sql.QueryParameterCollection) context.LR("parameters");
+        this.Connection = (ConnectionInfo) context.GetObject("connection");
+        Query = (EvdeFen.Sql.SqlParser) context.GetObject("query");
+        Parameters = (EvdeFen.Sql.QueryParameterCollection) context.GetObject("parameters");
 
         this.Request = context.NewRecord();
         StringHelper.CopyValues(context.GetExecutionContext(), this.Request, false);
