@@ -60,7 +60,7 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
     /// </summary>
     private string GetAccountTimezone()
     {
-      ExecutionContext2[] accounts = Connection.yv(new AdsAccountsConnector(), Connection.GetExecutionContext());
+      ExecutionContext2[] accounts = Connection.RunForRows(new AdsAccountsConnector(), Connection.GetExecutionContext());
       // A list with no accounts leaves no id to fall back on, so the command stops here.
       if (accounts.Length == 0)
       	throw ErrorMessages.CreateException("500","You must specify the AccountID connection property.", new object[0]);

@@ -37,7 +37,7 @@ namespace Twitter.Connector {
           // copied onto those names first.
           this.Request.SetValue("token", this.Request.GetValue("authtoken"));
           this.Request.SetValue("secret_key", this.Request.GetValue("authkey"));
-          context.IR(new TwitterAuthCommand(), this.Request, this);
+          context.Run(new TwitterAuthCommand(), this.Request, this);
         } catch (System.Exception ex) {
           throw new ApiException(ex);
         }

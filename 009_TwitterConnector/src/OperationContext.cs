@@ -111,14 +111,14 @@ namespace Twitter.Connector
         /// <summary>An object of the run: "connection", "query", "parameters", "statestore".</summary>
         object GetObject(string name);
         /// <summary>Runs command on input, handing each emitted row to receiver.</summary>
-        void IR(ICommand command, ExecutionContext2 input, IRowReceiver receiver);
+        void Run(ICommand command, ExecutionContext2 input, IRowReceiver receiver);
         /// <summary>Runs command on input and returns the emitted rows.</summary>
-        ExecutionContext2[] Ie(ICommand command, ExecutionContext2 input, IRowReceiver receiver);
-        ExecutionContext2[] yv(ICommand command, ExecutionContext2 input);
+        ExecutionContext2[] RunForRows(ICommand command, ExecutionContext2 input, IRowReceiver receiver);
+        ExecutionContext2[] RunForRows(ICommand command, ExecutionContext2 input);
         /// <summary>Runs command on input; its rows are emitted as this context's rows.</summary>
-        void yg(ICommand command, ExecutionContext2 input);
+        void RunAndEmit(ICommand command, ExecutionContext2 input);
         /// <summary>Starts command on input as a stream of records.</summary>
-        IEventStream yn(ICommand command, ExecutionContext2 input);
+        IEventStream OpenStream(ICommand command, ExecutionContext2 input);
     }
 
     /// <summary>
@@ -248,13 +248,13 @@ namespace Twitter.Connector
             return new ContextWrapper(childInput, objects, childReceiver);
         }
 
-        public void IR(ICommand command, ExecutionContext2 childInput, IRowReceiver childReceiver)
+        public void Run(ICommand command, ExecutionContext2 childInput, IRowReceiver childReceiver)
         {
             command.Execute(Child(childInput, childReceiver));
         }
 
-        /// <summary>Like IR; the last record is the template of the sub-operation's output rows.</summary>
-        public void Z(ICommand command, ExecutionContext2 childInput, IRowReceiver childReceiver, ExecutionContext2 template)
+        /// <summary>Like Run; the last record is the template of the sub-operation's output rows.</summary>
+        public void Run(ICommand command, ExecutionContext2 childInput, IRowReceiver childReceiver, ExecutionContext2 template)
         {
             ContextWrapper child = Child(childInput, childReceiver);
             if (template != null)
@@ -262,19 +262,19 @@ namespace Twitter.Connector
             command.Execute(child);
         }
 
-        public ExecutionContext2[] Ie(ICommand command, ExecutionContext2 childInput, IRowReceiver childReceiver)
+        public ExecutionContext2[] RunForRows(ICommand command, ExecutionContext2 childInput, IRowReceiver childReceiver)
         {
             ContextWrapper child = Child(childInput, childReceiver);
             command.Execute(child);
             return child.GetRows();
         }
 
-        public ExecutionContext2[] yv(ICommand command, ExecutionContext2 childInput)
+        public ExecutionContext2[] RunForRows(ICommand command, ExecutionContext2 childInput)
         {
-            return Ie(command, childInput, null);
+            return RunForRows(command, childInput, null);
         }
 
-        public void yg(ICommand command, ExecutionContext2 childInput)
+        public void RunAndEmit(ICommand command, ExecutionContext2 childInput)
         {
             ContextWrapper child = Child(childInput, null);
             command.Execute(child);
@@ -285,14 +285,14 @@ namespace Twitter.Connector
             }
         }
 
-        public IEventStream yn(ICommand command, ExecutionContext2 childInput)
+        public IEventStream OpenStream(ICommand command, ExecutionContext2 childInput)
         {
             return new RowStream(this, command, childInput);
         }
     }
 
     /// <summary>
-    /// The stream that yn returns: the command runs on the first Lt, and its rows are handed out
+    /// The stream that OpenStream returns: the command runs on the first Lt, and its rows are handed out
     /// one by one.
     /// </summary>
     internal class RowStream : IEventStream
@@ -315,7 +315,7 @@ namespace Twitter.Connector
         public bool Lt()
         {
             if (rows == null)
-                rows = owner.Ie(command, input, null);
+                rows = owner.RunForRows(command, input, null);
             return index < rows.Length;
         }
 

@@ -55,7 +55,7 @@ internal class SendDirectMessageCommand: TwitterConnectorBase, ICommand
       // file path is given.
       if(!StringHelper.IsNullOrEmpty(Connection.GetInput("MediaFilePath")))
         {
-        ExecutionContext2[] uploads = Connection.Ie(new MediaUploadEndpoint(),Connection.GetExecutionContext(),null);
+        ExecutionContext2[] uploads = Connection.RunForRows(new MediaUploadEndpoint(),Connection.GetExecutionContext(),null);
         if(!StringHelper.IsNullOrEmpty(uploads[0].GetValue("MediaId")))
           {
           mediaId = uploads[0].GetValue("MediaId");

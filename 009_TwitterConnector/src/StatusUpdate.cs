@@ -75,7 +75,7 @@ namespace Twitter.Connector {
                 if (this.Connection.Count("MediaFilePath") > 0)
                 {
                         //proccess all rows for arrays that have the media file paths in them.
-                        ExecutionContext2[] dataArray = this.Connection.Ie(new MediaUploadEndpoint(), this.Connection.GetExecutionContext(), null);
+                        ExecutionContext2[] dataArray = this.Connection.RunForRows(new MediaUploadEndpoint(), this.Connection.GetExecutionContext(), null);
                         //Merge all results into a single upload
                         for (int i = 1; i <= dataArray[0].LF("MediaId"); i++)
                         {

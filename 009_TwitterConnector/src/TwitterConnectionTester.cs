@@ -21,14 +21,14 @@ namespace Twitter.Connector{
         try {
           this.Request.SetValue("user", ""); 
           this.Request.SetValue("password", "");
-          ((ContextWrapper)context).IR((ICommand)new HomeTimelineHandler(), this.Request, (IRowReceiver)this);
+          ((ContextWrapper)context).Run((ICommand)new HomeTimelineHandler(), this.Request, (IRowReceiver)this);
         }
         catch (System.Exception ex) {
           throw ErrorMessages.CreateException("Test Connection", "Could not authenticate to Twitter: {0}", new object[]{StringHelper.GetMessage(ex)});
         }
       } else if(useAppOnlyAuth && !StringHelper.IsNullOrEmpty(accessToken)) {
         this.Request.SetValue("searchterms", "example");
-        ((ContextWrapper)context).IR((ICommand)new SearchTweetsHandler(), this.Request, (IRowReceiver)this);
+        ((ContextWrapper)context).Run((ICommand)new SearchTweetsHandler(), this.Request, (IRowReceiver)this);
       } else {
         throw ErrorMessages.CreateException("Test Connection", "Could not authenticate to Twitter. Please enter your user credentials to authenticate.", new object[0]);
       }

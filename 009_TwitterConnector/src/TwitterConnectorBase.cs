@@ -357,7 +357,7 @@ namespace Twitter.Connector
 					// Runs the ads accounts listing with the current execution context; an empty
 					// result cannot yield an id, so the operation fails and asks for the property
 					// instead.
-					ExecutionContext2[] accounts = context.yv(new AdsAccountsConnector(), Connection.GetExecutionContext());
+					ExecutionContext2[] accounts = context.RunForRows(new AdsAccountsConnector(), Connection.GetExecutionContext());
 
 					bool none = accounts.Length == 0;
 					if (none) {

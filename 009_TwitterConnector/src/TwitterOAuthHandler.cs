@@ -36,7 +36,7 @@ namespace Twitter.Connector {
 
       // The command calls CollectResponse, so responses is filled when this returns. Only the
       // first response is read.
-      context.IR(new TwitterAuthCommand(), request, this);
+      context.Run(new TwitterAuthCommand(), request, this);
       if (responses.Count() > 0) {
         Item response = (Item) responses.Get(0);
         if (response.i("access_token") > 0) {

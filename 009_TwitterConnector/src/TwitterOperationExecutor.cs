@@ -142,7 +142,7 @@ namespace Twitter.Connector{
             this.Request.SetValue("usehttpkeepalive", "false");
             // The new stream is stored under "iterator" so the next page request resumes it
             // instead of reconnecting.
-            stream = base.Context.yn((ICommand)new FilterStreamOperation(), this.Request);
+            stream = base.Context.OpenStream((ICommand)new FilterStreamOperation(), this.Request);
             this.stream.LZ(this.streamTimeout);
             stream.LQ(1);
 
@@ -287,14 +287,14 @@ namespace Twitter.Connector{
       /// </summary>
       private void RunStoredProcedure(string procedureName) {
         if (procedureName.Equals("UploadMedia")) {
-          this.Context.yg((ICommand)new MediaUploadEndpoint(), this.Request);
+          this.Context.RunAndEmit((ICommand)new MediaUploadEndpoint(), this.Request);
         } else {
           this.Rows.Clear();
           // Blank user and password keep basic credentials out of the call, leaving OAuth
           // properties to sign it.
           this.Request.SetValue("user", "");
           this.Request.SetValue("password", "");
-          ((ContextWrapper)this.Context).Z(CreateOperation(this.OperationName), this.Request, (IRowReceiver)this, this.Context.NewRecord());
+          ((ContextWrapper)this.Context).Run(CreateOperation(this.OperationName), this.Request, (IRowReceiver)this, this.Context.NewRecord());
           Execute();
         }
       }
@@ -313,7 +313,7 @@ namespace Twitter.Connector{
         this.Request.SetValue("user", "");
         this.Request.SetValue("password", "");
         this.Request.SetValue("ispremiumtwitter", this.Connection.GetConnectionProperty("ispremiumtwitter"));
-        ((ContextWrapper)this.Context).Z(CreateOperation(this.OperationName), this.Request, (IRowReceiver)this, this.Context.NewRecord());
+        ((ContextWrapper)this.Context).Run(CreateOperation(this.OperationName), this.Request, (IRowReceiver)this, this.Context.NewRecord());
         // Pages through results using the column map and the reflected columns built above.
         FetchPages(columnMap, reflectedColumns);
       }
