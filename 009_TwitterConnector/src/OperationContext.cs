@@ -47,18 +47,18 @@ namespace Twitter.Connector
     }
 
     /// <summary>
-    /// A running stream of records: Lt says whether a record is ready (waiting for it), Ly is the
-    /// current record, Lx writes it to a context and moves on, LZ sets the timeout, LQ the page
-    /// size, Le closes the stream.
+    /// A running stream of records: HasNext says whether a record is ready (waiting for it), Current
+    /// is the current record, WriteCurrent writes it to a context and moves on, SetTimeout sets the
+    /// timeout, SetPageSize the page size, Close closes the stream.
     /// </summary>
     internal interface IEventStream
     {
-        bool Lt();
-        ExecutionContext2 Ly();
-        void Lx(IOperationContext context);
-        void LZ(int timeout);
-        void LQ(int pageSize);
-        void Le();
+        bool HasNext();
+        ExecutionContext2 Current();
+        void WriteCurrent(IOperationContext context);
+        void SetTimeout(int timeout);
+        void SetPageSize(int pageSize);
+        void Close();
     }
 
     /// <summary>
@@ -71,7 +71,7 @@ namespace Twitter.Connector
         public void Release()
         {
             if (Y != null)
-                Y.Le();
+                Y.Close();
             Y = null;
         }
     }
@@ -292,7 +292,7 @@ namespace Twitter.Connector
     }
 
     /// <summary>
-    /// The stream that OpenStream returns: the command runs on the first Lt, and its rows are handed out
+    /// The stream that OpenStream returns: the command runs on the first HasNext, and its rows are handed out
     /// one by one.
     /// </summary>
     internal class RowStream : IEventStream
@@ -312,29 +312,29 @@ namespace Twitter.Connector
             this.input = input;
         }
 
-        public bool Lt()
+        public bool HasNext()
         {
             if (rows == null)
                 rows = owner.RunForRows(command, input, null);
             return index < rows.Length;
         }
 
-        public ExecutionContext2 Ly()
+        public ExecutionContext2 Current()
         {
             return rows[index];
         }
 
-        public void Lx(IOperationContext context)
+        public void WriteCurrent(IOperationContext context)
         {
             ExecutionContext2 row = rows[index++];
             context.GetOutput().SetAttributes(row.i());
             context.Next();
         }
 
-        public void LZ(int timeout) { this.timeout = timeout; }
-        public void LQ(int pageSize) { this.pageSize = pageSize; }
+        public void SetTimeout(int timeout) { this.timeout = timeout; }
+        public void SetPageSize(int pageSize) { this.pageSize = pageSize; }
 
-        public void Le()
+        public void Close()
         {
             rows = new ExecutionContext2[0];
             index = 0;

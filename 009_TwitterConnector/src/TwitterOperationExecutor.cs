@@ -115,7 +115,7 @@ namespace Twitter.Connector{
           }
           if (holder != null) {
             // A stored stream that reports no more rows is left untouched and yields nothing.
-            if (holder.Y.Lt()) {
+            if (holder.Y.HasNext()) {
               this.stream = holder.Y;
               PollStream();
             }
@@ -143,8 +143,8 @@ namespace Twitter.Connector{
             // The new stream is stored under "iterator" so the next page request resumes it
             // instead of reconnecting.
             stream = base.Context.OpenStream((ICommand)new FilterStreamOperation(), this.Request);
-            this.stream.LZ(this.streamTimeout);
-            stream.LQ(1);
+            this.stream.SetTimeout(this.streamTimeout);
+            stream.SetPageSize(1);
 
             holder = new StreamHolder();
             holder.Y = this.stream;
@@ -156,7 +156,7 @@ namespace Twitter.Connector{
           // received stand; any other error is rethrown.
           if (StringHelper.GetMessage(ex).ToLower().Contains("timeout")) {
             if (this.stream != null) {
-              this.stream.Le();
+              this.stream.Close();
             }
             this.stream = null;
           }
@@ -433,14 +433,14 @@ namespace Twitter.Connector{
      /// </summary>
      public void PollStream() {
         int count = 0;
-        while (this.stream.Lt() && count < this.pageSize) {
+        while (this.stream.HasNext() && count < this.pageSize) {
           count++;
-          this.stream.Ly().SetValue("rows@next", StringHelper.NewToken() + "|" + StringHelper.NewToken());
-          this.stream.Ly().SetValue("track", this.track);
-          this.stream.Ly().SetValue("follow", this.follow);
-          this.stream.Ly().SetValue("language", this.language);
-          this.stream.Ly().SetValue("locations", this.locations);
-          this.stream.Lx(this.Context);
+          this.stream.Current().SetValue("rows@next", StringHelper.NewToken() + "|" + StringHelper.NewToken());
+          this.stream.Current().SetValue("track", this.track);
+          this.stream.Current().SetValue("follow", this.follow);
+          this.stream.Current().SetValue("language", this.language);
+          this.stream.Current().SetValue("locations", this.locations);
+          this.stream.WriteCurrent(this.Context);
         }
       }
       public string GetMirorelInfo() {
