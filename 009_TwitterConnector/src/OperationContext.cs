@@ -38,12 +38,12 @@ namespace Twitter.Connector
     }
 
     /// <summary>
-    /// Per-connection store of values kept between queries: yL reads, IH writes.
+    /// Per-connection store of values kept between queries: Get reads, Set writes.
     /// </summary>
     internal interface IStateStore
     {
-        IValueHolder yL(string name);
-        void IH(string name, IValueHolder value);
+        IValueHolder Get(string name);
+        void Set(string name, IValueHolder value);
     }
 
     /// <summary>

@@ -274,13 +274,13 @@ namespace Twitter.Connector
         {
             private readonly Dictionary<string, IValueHolder> values = new Dictionary<string, IValueHolder>(StringComparer.OrdinalIgnoreCase);
 
-            public IValueHolder yL(string name)
+            public IValueHolder Get(string name)
             {
                 IValueHolder value;
                 return values.TryGetValue(name, out value) ? value : null;
             }
 
-            public void IH(string name, IValueHolder value)
+            public void Set(string name, IValueHolder value)
             {
                 values[name] = value;
             }

@@ -348,7 +348,7 @@ namespace Twitter.Connector
 			} else {
 				IStateStore store = ((ConnectionInfo)context.GetObject("connection")).oo();
 
-				IValueHolder cached = store.yL("accountId");
+				IValueHolder cached = store.Get("accountId");
 				
 				bool isHolder = cached is ValueHolder;
 				if (isHolder) {
@@ -368,7 +368,7 @@ namespace Twitter.Connector
 					string id = first.GetValue("id");
 					
 					// Cached so later calls on the same connection skip the accounts request.
-					store.IH("accountId", new ValueHolder(id));
+					store.Set("accountId", new ValueHolder(id));
 					
 					accountId = id;
 				}

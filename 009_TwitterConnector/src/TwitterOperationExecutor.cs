@@ -107,7 +107,7 @@ namespace Twitter.Connector{
 
         try {
           IStateStore store = (IStateStore)base.Context.GetObject("statestore");
-          StreamHolder holder = (StreamHolder)store.yL("iterator");
+          StreamHolder holder = (StreamHolder)store.Get("iterator");
           // An existing stream with no rows@next token means the caller is not asking for the next
           // page, so nothing is polled.
           if (holder != null && StringHelper.IsNullOrEmpty(Request.GetValue("rows@next"))) {
@@ -148,7 +148,7 @@ namespace Twitter.Connector{
 
             holder = new StreamHolder();
             holder.Y = this.stream;
-            store.IH("iterator", holder);
+            store.Set("iterator", holder);
             PollStream();
           }
         } catch (ConnectorException ex) {
