@@ -66,13 +66,13 @@ namespace Twitter.Connector
     /// </summary>
     internal class StreamHolder : IValueHolder
     {
-        public IEventStream Y;
+        public IEventStream Stream;
 
         public void Release()
         {
-            if (Y != null)
-                Y.Close();
-            Y = null;
+            if (Stream != null)
+                Stream.Close();
+            Stream = null;
         }
     }
 

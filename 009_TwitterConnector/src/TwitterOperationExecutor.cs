@@ -115,8 +115,8 @@ namespace Twitter.Connector{
           }
           if (holder != null) {
             // A stored stream that reports no more rows is left untouched and yields nothing.
-            if (holder.Y.HasNext()) {
-              this.stream = holder.Y;
+            if (holder.Stream.HasNext()) {
+              this.stream = holder.Stream;
               PollStream();
             }
           }
@@ -147,7 +147,7 @@ namespace Twitter.Connector{
             stream.SetPageSize(1);
 
             holder = new StreamHolder();
-            holder.Y = this.stream;
+            holder.Stream = this.stream;
             store.Set("iterator", holder);
             PollStream();
           }
