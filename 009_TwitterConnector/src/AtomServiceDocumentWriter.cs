@@ -27,14 +27,14 @@ namespace Twitter.Connector
 			if (!bms)
 				InitializeService(pResult);
 
-            if (pRow != null && !StringHelper.IsNullOrEmpty(pRow.h("odata:kind")) && !StringHelper.IsNullOrEmpty(pRow.h("odata:name")) && pRow.h("odata:kind").ToLower().Equals("entityset"))
+            if (pRow != null && !StringHelper.IsNullOrEmpty(pRow.GetValue("odata:kind")) && !StringHelper.IsNullOrEmpty(pRow.GetValue("odata:name")) && pRow.GetValue("odata:kind").ToLower().Equals("entityset"))
             {
-				this.WriteCollectionEntry(pRow.h("odata:name"));
+				this.WriteCollectionEntry(pRow.GetValue("odata:name"));
             }
-            else if (pRow != null && !StringHelper.IsNullOrEmpty(pRow.h("odata:kind")) && !StringHelper.IsNullOrEmpty(pRow.h("odata:name")) 
-				&& pRow.h("odata:kind").ToLower().Equals("singleton") && this.ODataVersion >= Version4)
+            else if (pRow != null && !StringHelper.IsNullOrEmpty(pRow.GetValue("odata:kind")) && !StringHelper.IsNullOrEmpty(pRow.GetValue("odata:name")) 
+				&& pRow.GetValue("odata:kind").ToLower().Equals("singleton") && this.ODataVersion >= Version4)
             {
-				this.WriteWorkspaceItem("metadata:singleton", pRow.h("odata:name"));
+				this.WriteWorkspaceItem("metadata:singleton", pRow.GetValue("odata:name"));
             }
 
 	        WW(pResult);
@@ -87,10 +87,10 @@ namespace Twitter.Connector
         {
             bms = true;
             Item data = pResult.PeekOutput();
-            this.BaseUri = data.h("rss:link");
-            if (data != null && data.h("odata:link") != null)
+            this.BaseUri = data.GetValue("rss:link");
+            if (data != null && data.GetValue("odata:link") != null)
             {
-                this.BaseUri = data.h("odata:link");
+                this.BaseUri = data.GetValue("odata:link");
                 if (this.BaseUri == null)
                 {
                     this.BaseUri = "";
@@ -115,11 +115,11 @@ namespace Twitter.Connector
         protected internal override string GetContentType(ExecutionContext pResult)
         {
             Item output = pResult.PeekOutput();
-            string fo = output.h("odata:format");
+            string fo = output.GetValue("odata:format");
             string contentType;
             if (Helpers.IsNullOrEmpty(fo))
             {
-                String accept = pResult.GetItem("").h("Accept");
+                String accept = pResult.GetItem("").GetValue("Accept");
                 if (!Helpers.IsNullOrEmpty(accept))
                 {
                     if (accept.IndexOf("application/xml") > -1 || accept.IndexOf("application/atom+xml") > -1)

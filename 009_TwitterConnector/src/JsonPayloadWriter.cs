@@ -181,7 +181,7 @@ namespace Twitter.Connector
                 // Filter out non select fields
                 StringCollection<String> selectFields = (StringCollection<String>)A.Get(tablename);
 
-                int count = StringHelper.ToInt(pRow.h(tablename + "_count"), 0);
+                int count = StringHelper.ToInt(pRow.GetValue(tablename + "_count"), 0);
                 if (StringHelper.ToInt(reltype) == 1) {
                     // is one
                     count = 1;
@@ -213,7 +213,7 @@ namespace Twitter.Connector
 					}
 					columns[m] = fullname;
 					values[m] = metadata.yO(fullname, true);
-					types[m] = metadata.h(tablename + "_" + StringHelper2.Substring(fullname, tablename.Length + 1) + "_type");
+					types[m] = metadata.GetValue(tablename + "_" + StringHelper2.Substring(fullname, tablename.Length + 1) + "_type");
                 }
 
                 for (int c = 0; c < count; c++)
@@ -246,7 +246,7 @@ namespace Twitter.Connector
 						}
 
 						// get a column value		
-						string value = pRow.h(columns[a] + "_" + c);
+						string value = pRow.GetValue(columns[a] + "_" + c);
                         if (canbeempty && !StringHelper.IsNullOrEmpty(value)) {
                             canbeempty = false;
                         }
@@ -392,7 +392,7 @@ namespace Twitter.Connector
 					}
 					else
 					{
-						string nexturl = pResultset.PeekOutput().h("odata:nexturl");
+						string nexturl = pResultset.PeekOutput().GetValue("odata:nexturl");
 						if (Helpers.IsNullOrEmpty(nexturl))
 						{
 							nexturl = U(pResultset);

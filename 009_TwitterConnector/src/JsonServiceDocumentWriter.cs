@@ -17,8 +17,8 @@ namespace Twitter.Connector
 			if (!bms)
 				InitializeService(pResult);
 
-			bool continueOn = pRow == null || StringHelper.IsNullOrEmpty(pRow.h("odata:name"))
-                || Helpers.p(pRow.h("odata:kind"), "FunctionImport");
+			bool continueOn = pRow == null || StringHelper.IsNullOrEmpty(pRow.GetValue("odata:name"))
+                || Helpers.p(pRow.GetValue("odata:kind"), "FunctionImport");
 			if (!continueOn)
 			{
 				// output comma 
@@ -29,15 +29,15 @@ namespace Twitter.Connector
 
 				if (this.ODataVersion > Version3)
 				{
-					F.Append("{\"name\":\"").Append(JsonEscaper.X(pRow.h("odata:name"))).Append("\",\"kind\":\"").Append(JsonEscaper.X(pRow.h("odata:kind"))).Append("\",\"url\":\"").Append(JsonEscaper.X(StringHelper.StripBrackets(pRow.h("odata:name")))).Append("\"}");
+					F.Append("{\"name\":\"").Append(JsonEscaper.X(pRow.GetValue("odata:name"))).Append("\",\"kind\":\"").Append(JsonEscaper.X(pRow.GetValue("odata:kind"))).Append("\",\"url\":\"").Append(JsonEscaper.X(StringHelper.StripBrackets(pRow.GetValue("odata:name")))).Append("\"}");
 				}
 				else if (this.ODataVersion > Version2)
 				{
-					F.Append("{\"name\":\"").Append(JsonEscaper.X(pRow.h("odata:name"))).Append("\",\"url\":\"").Append(JsonEscaper.X(StringHelper.StripBrackets(pRow.h("odata:name")))).Append("\"}");
+					F.Append("{\"name\":\"").Append(JsonEscaper.X(pRow.GetValue("odata:name"))).Append("\",\"url\":\"").Append(JsonEscaper.X(StringHelper.StripBrackets(pRow.GetValue("odata:name")))).Append("\"}");
 				}
 				else
 				{
-					F.Append("\"").Append(JsonEscaper.X(StringHelper.StripBrackets(pRow.h("odata:name")))).Append("\"");
+					F.Append("\"").Append(JsonEscaper.X(StringHelper.StripBrackets(pRow.GetValue("odata:name")))).Append("\"");
 				}
 				entryCount++;
 

@@ -65,7 +65,7 @@ namespace Twitter.Connector
         /// The first value under name, or "" when there is none (null for a named item of a
         /// script context, as its callers test); "name#n" is the n-th value (1-based).
         /// </summary>
-        public string h(string name)
+        public string GetValue(string name)
         {
             int hash = name.LastIndexOf('#');
             int n;
@@ -112,15 +112,9 @@ namespace Twitter.Connector
     /// </summary>
     internal class ExecutionContext2 : Item
     {
-        /// <summary>The first value under name, or "".</summary>
-        public string GetValue(string name)
-        {
-            return h(name);
-        }
-
         public string Get(string name)
         {
-            return h(name);
+            return GetValue(name);
         }
 
         /// <summary>The value at index under name, or null.</summary>

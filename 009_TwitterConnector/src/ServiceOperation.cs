@@ -1130,9 +1130,9 @@ namespace Twitter.Connector
 					{
 						value = postData.yO(attribute.w, false);
 					}
-					if(pathInfo.h(attribute.u) != null)
+					if(pathInfo.GetValue(attribute.u) != null)
 					{
-						meta.SetAttribute("odatapath:" + attribute.u, pathInfo.h(attribute.u));
+						meta.SetAttribute("odatapath:" + attribute.u, pathInfo.GetValue(attribute.u));
 					}
 					int count = input.yk(attribute.u, true);
 					if(count > 1)
@@ -1141,11 +1141,11 @@ namespace Twitter.Connector
 					}
 					if(value == null)
 					{
-						value = input.h(attribute.u);
+						value = input.GetValue(attribute.u);
 					}
 					if(value == null)
 					{
-						value = input.h(attribute.w);
+						value = input.GetValue(attribute.w);
 					}
 					if(value != null)
 					{
@@ -1225,7 +1225,7 @@ namespace Twitter.Connector
 					throw new ConnectorException(serviceName, "Info could not be processed. An invalid attribute name '" + argument.f + "' was used.");
 				}
 			}
-			if(keyNames.Count() == 1 && info.h((string)keyNames.Get(0)) == null && pathInfo.yO("_defaultVALUE", false) != null)
+			if(keyNames.Count() == 1 && info.GetValue((string)keyNames.Get(0)) == null && pathInfo.yO("_defaultVALUE", false) != null)
 			{
 				meta.SetAttribute("odatapath:" + keyNames.Get(0), pathInfo.yO("_defaultVALUE", false));
 			}
@@ -1292,7 +1292,7 @@ namespace Twitter.Connector
 					if(count == 1)
 					{
 						found = true;
-						value = input.h(attribute.w);
+						value = input.GetValue(attribute.w);
 						if(argument.B != null && argument.B.Count() > 0)
 						{
 							string allowed = "";

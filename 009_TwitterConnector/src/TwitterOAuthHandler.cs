@@ -40,7 +40,7 @@ namespace Twitter.Connector {
       if (responses.Count() > 0) {
         Item response = (Item) responses.Get(0);
         if (response.i("access_token") > 0) {
-          AccessToken = response.h("access_token");
+          AccessToken = response.GetValue("access_token");
           if (!StringHelper.IsNullOrEmpty(AccessToken)) {
             try {
               // A failure to store the token is ignored. AccessToken still holds the value.
@@ -49,7 +49,7 @@ namespace Twitter.Connector {
           }
         }
         if (response.i("secret_key") > 0) {
-          SecretKey = response.h("secret_key");
+          SecretKey = response.GetValue("secret_key");
           if (!StringHelper.IsNullOrEmpty(SecretKey)) {
             try {
               connection.SetConnectionProperty("_persist_oauthaccesstokensecret", SecretKey);

@@ -55,16 +55,16 @@ namespace Twitter.Connector
         {
             Item output = context.PeekOutput();
             RequestInput = context.GetInput() ?? new Item();
-            R = output.h("odata:link") ?? "";
+            R = output.GetValue("odata:link") ?? "";
             if (R.Length > 0 && !R.EndsWith("/"))
                 R += "/";
-            if (!Helpers.IsNullOrEmpty(output.h("odata:namespace")))
-                bmu = output.h("odata:namespace");
-            bmv = output.h("odata:name") ?? "";
+            if (!Helpers.IsNullOrEmpty(output.GetValue("odata:namespace")))
+                bmu = output.GetValue("odata:namespace");
+            bmv = output.GetValue("odata:name") ?? "";
             bmx = bmv;
-            W = StringHelper2.EqualsIgnoreCase(output.h("odata:entry"), "true");
+            W = StringHelper2.EqualsIgnoreCase(output.GetValue("odata:entry"), "true");
             ReadVersion(context);
-            string select = RequestInput.h("odata:select") ?? "";
+            string select = RequestInput.GetValue("odata:select") ?? "";
             if (select.Length > 0)
             {
                 bnc = false;
@@ -72,7 +72,7 @@ namespace Twitter.Connector
                     if (column.Trim().Length > 0)
                         bna.Add(column.Trim(), new FeedColumn(column.Trim(), "string"));
             }
-            string expand = RequestInput.h("odata:expand") ?? "";
+            string expand = RequestInput.GetValue("odata:expand") ?? "";
             foreach (string table in expand.Split(','))
                 if (table.Trim().Length > 0)
                     D.Add(table.Trim(), table.Trim());
@@ -123,7 +123,7 @@ namespace Twitter.Connector
         protected internal void M(Item row)
         {
             C = new TextBuilder();
-            string key = row.h("odata:key");
+            string key = row.GetValue("odata:key");
             if (!Helpers.IsNullOrEmpty(key))
                 C.Append("(").Append(key).Append(")");
         }
@@ -137,7 +137,7 @@ namespace Twitter.Connector
         /// <summary>The address of the next page: the set's address with the skip token, or null.</summary>
         protected internal string U(ExecutionContext context)
         {
-            string token = context.PeekOutput().h("odata:skiptoken");
+            string token = context.PeekOutput().GetValue("odata:skiptoken");
             return Helpers.IsNullOrEmpty(token) ? null : R + bmx + "?$skiptoken=" + Uri.EscapeDataString(token);
         }
 

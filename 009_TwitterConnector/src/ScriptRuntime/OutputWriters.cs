@@ -36,7 +36,7 @@ namespace Twitter.Connector
         protected void ReadVersion(ExecutionContext context)
         {
             int version;
-            if (int.TryParse(context.PeekOutput().h("odata:version"), out version))
+            if (int.TryParse(context.PeekOutput().GetValue("odata:version"), out version))
                 ODataVersion = version;
         }
 
