@@ -162,7 +162,7 @@ namespace Twitter.Connector
 			string tablename;
 			string reltable;
 			string reltype;
-			for (int r = 1; r <= pRow.i("relationship:name"); r++)
+			for (int r = 1; r <= pRow.CountValues("relationship:name"); r++)
 			{
                 relname = pRow.l("relationship:name", r);
 				tablename = StringHelper.ToLower(relname);

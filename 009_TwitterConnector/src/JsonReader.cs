@@ -100,11 +100,11 @@ namespace Twitter.Connector
                     if (node != null)
                         row.SetValue((string)aggregates.Get(p), "XML".Equals(aggregateFormat, StringComparison.OrdinalIgnoreCase) ? ToXml(Last(p), node) : ToJson(node));
                 }
-                row.SetAttributes(pagingValues.i());
+                row.SetAttributes(pagingValues.GetAttributes());
                 rows.Add(row);
                 if (emit && context != null)
                 {
-                    context.GetOutput().SetAttributes(row.i());
+                    context.GetOutput().SetAttributes(row.GetAttributes());
                     if (resumable != null)
                         resumable.SetNextPage(context);
                     else

@@ -48,7 +48,7 @@ namespace Twitter.Connector {
       for (int index = 0; index < Rows.Count(); index++) {
         Item source = (Item) this.Rows.Get(index);
         Item target = ((RecordAdapter)(object) this.Context.GetOutput()).B();                    //write a new one
-        target.SetAttributes(source.i());
+        target.SetAttributes(source.GetAttributes());
         this.Context.Next();
       }
     }

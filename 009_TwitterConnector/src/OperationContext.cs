@@ -156,7 +156,7 @@ namespace Twitter.Connector
             if (record == null && item != null)
             {
                 record = new RecordAdapter();
-                record.SetAttributes(item.i());
+                record.SetAttributes(item.GetAttributes());
             }
             return record;
         }
@@ -258,7 +258,7 @@ namespace Twitter.Connector
         {
             ContextWrapper child = Child(childInput, childReceiver);
             if (template != null)
-                child.output.SetAttributes(template.i());
+                child.output.SetAttributes(template.GetAttributes());
             command.Execute(child);
         }
 
@@ -280,7 +280,7 @@ namespace Twitter.Connector
             command.Execute(child);
             foreach (ExecutionContext2 row in child.GetRows())
             {
-                output.SetAttributes(row.i());
+                output.SetAttributes(row.GetAttributes());
                 Next();
             }
         }
@@ -327,7 +327,7 @@ namespace Twitter.Connector
         public void WriteCurrent(IOperationContext context)
         {
             ExecutionContext2 row = rows[index++];
-            context.GetOutput().SetAttributes(row.i());
+            context.GetOutput().SetAttributes(row.GetAttributes());
             context.Next();
         }
 

@@ -43,7 +43,7 @@ namespace Twitter.Connector
         }
 
         /// <summary>The number of values held under name.</summary>
-        public int i(string name)
+        public int CountValues(string name)
         {
             int count = 0;
             foreach (ItemAttribute a in attributes)
@@ -53,7 +53,7 @@ namespace Twitter.Connector
         }
 
         /// <summary>A copy of all values, in order.</summary>
-        public ItemAttribute[] i()
+        public ItemAttribute[] GetAttributes()
         {
             List<ItemAttribute> copy = new List<ItemAttribute>();
             foreach (ItemAttribute a in attributes)
@@ -149,7 +149,7 @@ namespace Twitter.Connector
         /// <summary>The number of values under name.</summary>
         public int LF(string name)
         {
-            return i(name);
+            return CountValues(name);
         }
 
         /// <summary>Removes the values under name; null removes every value.</summary>
@@ -189,7 +189,7 @@ namespace Twitter.Connector
         /// <summary>A record with the values of another.</summary>
         public RecordAdapter(Item item, bool readOnly)
         {
-            SetAttributes(item.i());
+            SetAttributes(item.GetAttributes());
         }
         public Item B()
         {

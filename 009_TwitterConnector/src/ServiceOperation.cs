@@ -1255,7 +1255,7 @@ namespace Twitter.Connector
 				meta.SetAttribute("rss:title", GetOperationName());
 			}
 			meta.SetAttribute("rss:description", Description);
-			if(meta.i("rss:link") == 0)
+			if(meta.CountValues("rss:link") == 0)
 			{
 				if(Link.Length > 0)
 				{
@@ -1463,7 +1463,7 @@ namespace Twitter.Connector
 				meta.SetAttribute("rss:title", GetOperationName());
 			}
 			meta.SetAttribute("rss:description", Description);
-			if(meta.i("rss:link") == 0)
+			if(meta.CountValues("rss:link") == 0)
 			{
 				if(Link.Length > 0)
 				{
@@ -1478,7 +1478,7 @@ namespace Twitter.Connector
 					}
 				}
 			}
-			if(meta.i("rss:treatas") == 0 && TreatAs != null)
+			if(meta.CountValues("rss:treatas") == 0 && TreatAs != null)
 			{
 				meta.SetAttribute("rss:treatas", TreatAs);
 			}

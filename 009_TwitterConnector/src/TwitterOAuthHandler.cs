@@ -39,7 +39,7 @@ namespace Twitter.Connector {
       context.Run(new TwitterAuthCommand(), request, this);
       if (responses.Count() > 0) {
         Item response = (Item) responses.Get(0);
-        if (response.i("access_token") > 0) {
+        if (response.CountValues("access_token") > 0) {
           AccessToken = response.GetValue("access_token");
           if (!StringHelper.IsNullOrEmpty(AccessToken)) {
             try {
@@ -48,7 +48,7 @@ namespace Twitter.Connector {
             } catch (System.Exception) { }
           }
         }
-        if (response.i("secret_key") > 0) {
+        if (response.CountValues("secret_key") > 0) {
           SecretKey = response.GetValue("secret_key");
           if (!StringHelper.IsNullOrEmpty(SecretKey)) {
             try {

@@ -71,7 +71,7 @@ namespace Twitter.Connector
         /// <summary>The number of values under name.</summary>
         public int yk(string name, bool anyCase)
         {
-            return i(name);
+            return CountValues(name);
         }
 
         /// <summary>The n-th value (from 1) under name, or "".</summary>
@@ -111,9 +111,9 @@ namespace Twitter.Connector
         public void ys(Item other, bool replace)
         {
             if (replace)
-                SetAttributes(other.i());
+                SetAttributes(other.GetAttributes());
             else
-                attributes.AddRange(other.i());
+                attributes.AddRange(other.GetAttributes());
         }
 
         public void Ly(Item from)
