@@ -231,7 +231,7 @@ namespace Twitter.Connector
         {
             ExecutionContext2 row = rows[index];
             string name = columns[colIndex].GetColumnName();
-            if (row.LF(name) == 0)
+            if (row.CountValues(name) == 0)
                 return null;
             string text = row.GetValue(name);
             try

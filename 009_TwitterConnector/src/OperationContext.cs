@@ -202,7 +202,7 @@ namespace Twitter.Connector
 
         public string GetInput(string name) { return input.GetValue(name); }
         public string Get(string name) { return input.GetValue(name); }
-        public int Count(string name) { return input.LF(name); }
+        public int Count(string name) { return input.CountValues(name); }
         public string Get(string name, int index) { return input.eD(name, index) ?? ""; }
         public ExecutionContext2 GetExecutionContext() { return input; }
         public ExecutionContext2 Attributes() { return input; }

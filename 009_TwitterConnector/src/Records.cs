@@ -146,12 +146,6 @@ namespace Twitter.Connector
             SetValue(name, value);
         }
 
-        /// <summary>The number of values under name.</summary>
-        public int LF(string name)
-        {
-            return CountValues(name);
-        }
-
         /// <summary>Removes the values under name; null removes every value.</summary>
         public void LH(string name)
         {

@@ -77,7 +77,7 @@ namespace Twitter.Connector {
                         //proccess all rows for arrays that have the media file paths in them.
                         ExecutionContext2[] dataArray = this.Connection.RunForRows(new MediaUploadEndpoint(), this.Connection.GetExecutionContext(), null);
                         //Merge all results into a single upload
-                        for (int i = 1; i <= dataArray[0].LF("MediaId"); i++)
+                        for (int i = 1; i <= dataArray[0].CountValues("MediaId"); i++)
                         {
                                 //If we are on our second or greater iteration add a comma for the delimiter
                                 if (!StringHelper.IsNullOrEmpty(media_ids))

@@ -128,10 +128,10 @@ namespace Twitter.Connector
         {
             foreach (string name in source.WZ())
             {
-                if (!overwrite && target.LF(name) > 0)
+                if (!overwrite && target.CountValues(name) > 0)
                     continue;
                 target.SetValue(name, null);
-                for (int i = 0; i < source.LF(name); i++)
+                for (int i = 0; i < source.CountValues(name); i++)
                     target.SetValue(name + "#", source.eD(name, i));
             }
         }

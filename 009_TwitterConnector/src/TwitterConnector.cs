@@ -103,12 +103,12 @@ namespace Twitter.Connector
                 return "";
             }
             ExecutionContext2 request = info.Record();
-            for (int i = 0; i < request.LF("errormessagepath"); i++)
+            for (int i = 0; i < request.CountValues("errormessagepath"); i++)
             {
                 string message = JsonReader.ValueAt(root, request.eD("errormessagepath", i));
                 if (!StringHelper.IsNullOrEmpty(message))
                 {
-                    string code = request.LF("errorcodepath") > i ? JsonReader.ValueAt(root, request.eD("errorcodepath", i)) : null;
+                    string code = request.CountValues("errorcodepath") > i ? JsonReader.ValueAt(root, request.eD("errorcodepath", i)) : null;
                     return StringHelper.IsNullOrEmpty(code) ? message : message + " (" + code + ")";
                 }
             }
