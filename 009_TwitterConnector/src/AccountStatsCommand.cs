@@ -148,11 +148,11 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
       RunQuery(response, "/json/data", builder.j(), this, mappings);
       // Clears the current row so that stale values from the last parsed record do not leak into
       // the emitted rows.
-      Connection.GetOutput().LH(null);
+      Connection.GetOutput().RemoveValues(null);
       for(int i = 0; i < rows.Count(); i++)
         {
         ExecutionContext2 row = rows.Get(i);
-        string[] names = row.WZ();
+        string[] names = row.GetNames();
         for(int n = 0; n < names.Length; n++)
           {
           if(!StringHelper.EqualsIgnoreCase(names[n],"json:repeatelementorder"))
@@ -279,7 +279,7 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
             {
             string[] parts = StringHelper.Split(current.GetValue(name),",");
             values.Add(name,parts);
-            current.LH(name);
+            current.RemoveValues(name);
             // rowCount is set from the first non-empty metric on the first record and then kept
             // for later records. All series are expected to have the same length, and a shorter
             // one would overrun its index.

@@ -203,7 +203,7 @@ namespace Twitter.Connector
         public string GetInput(string name) { return input.GetValue(name); }
         public string Get(string name) { return input.GetValue(name); }
         public int Count(string name) { return input.CountValues(name); }
-        public string Get(string name, int index) { return input.eD(name, index) ?? ""; }
+        public string Get(string name, int index) { return input.FindValue(name, index) ?? ""; }
         public ExecutionContext2 GetExecutionContext() { return input; }
         public ExecutionContext2 Attributes() { return input; }
         public ExecutionContext2 NewRecord() { return new RecordAdapter(); }
@@ -218,10 +218,10 @@ namespace Twitter.Connector
         {
             if (pattern == "*")
             {
-                output.LH(null);
+                output.RemoveValues(null);
                 return;
             }
-            output.LH(pattern);
+            output.RemoveValues(pattern);
         }
 
         public void Next()

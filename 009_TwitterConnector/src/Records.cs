@@ -118,7 +118,7 @@ namespace Twitter.Connector
         }
 
         /// <summary>The value at index under name, or null.</summary>
-        public string eD(string name, int index)
+        public string FindValue(string name, int index)
         {
             return Find(name, index);
         }
@@ -147,7 +147,7 @@ namespace Twitter.Connector
         }
 
         /// <summary>Removes the values under name; null removes every value.</summary>
-        public void LH(string name)
+        public void RemoveValues(string name)
         {
             if (name == null)
                 attributes.Clear();
@@ -156,7 +156,7 @@ namespace Twitter.Connector
         }
 
         /// <summary>The distinct names, in order of first occurrence.</summary>
-        public string[] WZ()
+        public string[] GetNames()
         {
             List<string> names = new List<string>();
             foreach (ItemAttribute a in attributes)

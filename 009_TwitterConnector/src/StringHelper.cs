@@ -126,13 +126,13 @@ namespace Twitter.Connector
         /// </summary>
         public static void CopyValues(ExecutionContext2 source, ExecutionContext2 target, bool overwrite)
         {
-            foreach (string name in source.WZ())
+            foreach (string name in source.GetNames())
             {
                 if (!overwrite && target.CountValues(name) > 0)
                     continue;
                 target.SetValue(name, null);
                 for (int i = 0; i < source.CountValues(name); i++)
-                    target.SetValue(name + "#", source.eD(name, i));
+                    target.SetValue(name + "#", source.FindValue(name, i));
             }
         }
 

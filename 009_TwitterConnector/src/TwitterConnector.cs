@@ -105,10 +105,10 @@ namespace Twitter.Connector
             ExecutionContext2 request = info.Record();
             for (int i = 0; i < request.CountValues("errormessagepath"); i++)
             {
-                string message = JsonReader.ValueAt(root, request.eD("errormessagepath", i));
+                string message = JsonReader.ValueAt(root, request.FindValue("errormessagepath", i));
                 if (!StringHelper.IsNullOrEmpty(message))
                 {
-                    string code = request.CountValues("errorcodepath") > i ? JsonReader.ValueAt(root, request.eD("errorcodepath", i)) : null;
+                    string code = request.CountValues("errorcodepath") > i ? JsonReader.ValueAt(root, request.FindValue("errorcodepath", i)) : null;
                     return StringHelper.IsNullOrEmpty(code) ? message : message + " (" + code + ")";
                 }
             }

@@ -190,12 +190,12 @@ namespace Twitter.Connector {
       for (int rowIndex = 0; rowIndex < Rows.Count(); rowIndex++) {
 
         ExecutionContext2 record = (ExecutionContext2) Rows.Get(rowIndex);
-        string[] sourceKeys = this.SourceRecord.WZ();
+        string[] sourceKeys = this.SourceRecord.GetNames();
         for (int keyIndex = 0; keyIndex < sourceKeys.Length; keyIndex++) {
           this.Context.SetOutput(sourceKeys[keyIndex], this.SourceRecord.GetValue(sourceKeys[keyIndex]));
         }
 
-        string[] recordKeys = record.WZ();
+        string[] recordKeys = record.GetNames();
         string nextPageIdOrCursor = "";
         // Premium connections page with the record's "next" value. Others use the "nextpage"
         // field.
@@ -204,7 +204,7 @@ namespace Twitter.Connector {
         }
         else
         {
-          nextPageIdOrCursor = record.eD("nextpage", 0);
+          nextPageIdOrCursor = record.FindValue("nextpage", 0);
         }
 
         if (!StringHelper.IsNullOrEmpty(nextPageIdOrCursor)) {
@@ -224,7 +224,7 @@ namespace Twitter.Connector {
           string key = recordKeys[index];
           if (columns.ContainsKey(key)) {
             EvdeFen.Sql.ColumnInfo column = (EvdeFen.Sql.ColumnInfo) columns.Get(key);
-            string value = record.eD(key, 0);
+            string value = record.FindValue(key, 0);
             // Date values (type 5) longer than 10 characters are cut to the first 10 characters,
             // for example "2020-01-02T10:00" becomes "2020-01-02". The date part is kept so later
             // date conversion does not fail.
@@ -237,7 +237,7 @@ namespace Twitter.Connector {
             }
 
           } else if (columns.Count() == 0) {
-            this.Context.It(key, record.eD(key, 0), 0);
+            this.Context.It(key, record.FindValue(key, 0), 0);
           }
         }
         this.Context.SetOutput("nextpagetoken", nextPageIdOrCursor);
