@@ -86,7 +86,7 @@ internal class AudienceInsightsCommand: TwitterConnectorBase, ICommand, IResumab
       {
       ExecutionContext2 row = context.NewRecord();
       StringHelper.CopyValues(context.GetOutput(),row,true);
-      context.WZ("*");
+      context.RemoveOutput("*");
       string category = row.GetValue("repeatelementname");
       string typeName = row.GetValue("results_name");
       string percentage = row.GetValue("results_percentage");

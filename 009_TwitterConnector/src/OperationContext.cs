@@ -101,9 +101,9 @@ namespace Twitter.Connector
         /// <summary>Sets a value of the output row.</summary>
         void SetOutput(string name, string value);
         void AddOutput(string name, string value);
-        void It(string name, string value, int flags);
+        void SetOutput(string name, string value, int flags);
         /// <summary>Removes output values whose names match a pattern ("*": all).</summary>
-        void WZ(string pattern);
+        void RemoveOutput(string pattern);
         /// <summary>Emits the output row and starts a new one.</summary>
         void Next();
         void Flush();
@@ -212,9 +212,9 @@ namespace Twitter.Connector
         public ExecutionContext2 CurrentItem() { return output; }
         public void SetOutput(string name, string value) { output.SetValue(name, value); }
         public void AddOutput(string name, string value) { output.SetValue(name, value); }
-        public void It(string name, string value, int flags) { output.SetValue(name, value); }
+        public void SetOutput(string name, string value, int flags) { output.SetValue(name, value); }
 
-        public void WZ(string pattern)
+        public void RemoveOutput(string pattern)
         {
             if (pattern == "*")
             {

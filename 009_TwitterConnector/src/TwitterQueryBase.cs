@@ -230,14 +230,14 @@ namespace Twitter.Connector {
             // date conversion does not fail.
             if (column.GetDataType() == 5 && value != null && value.Length > 10) {
               //it's a date, this can break the normalization to date later when we try to serialize
-              this.Context.It(column.GetColumnName(), StringHelper2.Substring(value, 0, 10), 0);
+              this.Context.SetOutput(column.GetColumnName(), StringHelper2.Substring(value, 0, 10), 0);
             }
             else {
-              this.Context.It(column.GetColumnName(), value, 0);
+              this.Context.SetOutput(column.GetColumnName(), value, 0);
             }
 
           } else if (columns.Count() == 0) {
-            this.Context.It(key, record.FindValue(key, 0), 0);
+            this.Context.SetOutput(key, record.FindValue(key, 0), 0);
           }
         }
         this.Context.SetOutput("nextpagetoken", nextPageIdOrCursor);
