@@ -71,8 +71,8 @@ internal class AudienceInsightsCommand: TwitterConnectorBase, ICommand, IResumab
       RequestBuilder builder = new RequestBuilder(request);
       string response = ExecuteRequest(builder,request,input,"GET",url,parameters,null);
       JsonReader reader = new JsonReader(Connection);
-      reader.C(builder.j());
-      reader.q(this);
+      reader.SetSourceUrl(builder.j());
+      reader.Register(this);
       reader.V(true);
       reader.Y(response,null,"/json/data/*",true);
       // When nothing was parsed, the raw response is checked, so an error payload surfaces instead

@@ -18,7 +18,7 @@ namespace Twitter.Connector
     internal class JsonReader
     {
         /// <summary>Reads the response as JSON.</summary>
-        public static readonly int K = 0;
+        public static readonly int JSON = 0;
         /// <summary>Reads the response as XML.</summary>
         public static readonly int XML = 1;
 
@@ -27,7 +27,7 @@ namespace Twitter.Connector
         private ItemBag aggregates = new ItemBag();
         private ItemBag elementMap = new ItemBag();
         private string aggregateFormat = "JSON";
-        private int mode = K;
+        private int mode = JSON;
         private IResumable resumable;
         private IResultSink<ExecutionContext2> rows = new IResultSink<ExecutionContext2>();
 
@@ -37,13 +37,11 @@ namespace Twitter.Connector
         }
 
         /// <summary>The source the response came from.</summary>
-        public void C(string value) { source = value; }
-        public void w(ItemBag value) { aggregates = value ?? new ItemBag(); }
-        public void h(ItemBag value) { elementMap = value ?? new ItemBag(); }
+        public void SetSourceUrl(string value) { source = value; }
+        public void SetElementMap(ItemBag value) { elementMap = value ?? new ItemBag(); }
         /// <summary>How aggregates are written: "XML" or "JSON".</summary>
-        public void d(string value) { aggregateFormat = value; }
-        public void r(int value) { mode = value; }
-        public void q(IResumable value) { resumable = value; }
+        public void SetAggregateFormat(string value) { aggregateFormat = value; }
+        public void SetMode(int value) { mode = value; }
         public void V(bool value) { }
         public void G(bool value) { }
         public void l(bool value) { }
@@ -125,9 +123,9 @@ namespace Twitter.Connector
         public void SetStreamPageSize(int value) { }
         public void SetSource(int value) { }
         public void SetContentType(string value) { }
-        public void SetAggregationList(ItemBag value) { w(value); }
-        public void SetElementMap(ItemBag value, string path, bool relative) { h(value); repeatPath = path; }
-        public void Register(IResumable value) { q(value); }
+        public void SetAggregationList(ItemBag value) { aggregates = value ?? new ItemBag(); }
+        public void SetElementMap(ItemBag value, string path, bool relative) { SetElementMap(value); repeatPath = path; }
+        public void Register(IResumable value) { resumable = value; }
 
         /// <summary>
         /// Reads the records received so far from a stream: objects joined by commas, the whole

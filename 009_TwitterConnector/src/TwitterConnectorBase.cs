@@ -296,16 +296,16 @@ namespace Twitter.Connector
 			for (int index = 0; index < Connection.Count("elementmapxpaths"); index++) {
 				elementMap.Add(path + Connection.Get("elementmapxpaths", index), Connection.Get("elementmapnames", index));
 			}
-			reader.C(source);
-			reader.w(aggregates);
-			reader.h(elementMap);
+			reader.SetSourceUrl(source);
+			reader.SetAggregationList(aggregates);
+			reader.SetElementMap(elementMap);
 			bool flag = StringHelper.IsNullOrEmpty(Connection.GetInput("aggregateformat"));
 			
 			if (!flag) {
-				reader.d(Connection.GetInput("aggregateformat"));
+				reader.SetAggregateFormat(Connection.GetInput("aggregateformat"));
 			}
 
-			reader.r(JsonReader.K);
+			reader.SetMode(JsonReader.JSON);
 			
 			// The three extra reader options are switched on only when extended is true; both
 			// RunPagedQuery and RunQuery pass false.
@@ -316,7 +316,7 @@ namespace Twitter.Connector
 				reader.G(true);
 			}
 			
-			reader.q(resumable);
+			reader.Register(resumable);
 			reader.Y(response, paging, path, true);
 
 			// When the reader yields nothing, the response is checked for an error instead.
