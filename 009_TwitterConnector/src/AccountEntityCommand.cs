@@ -58,7 +58,7 @@ internal class AccountEntityCommand: TwitterConnectorBase, ICommand, IResumable
       RequestInfo request = new RequestInfo(input);
       RequestBuilder builder = new RequestBuilder(request);
       string response = ExecuteRequest(builder,request,input,"GET",url,parameters,null);
-      RunPagedQuery(response,"/json/data",builder.j(),this);
+      RunPagedQuery(response,"/json/data",builder.GetUrl(),this);
       }
     /// <summary>
     /// Adds the account id to each row. It stays empty when listing accounts.

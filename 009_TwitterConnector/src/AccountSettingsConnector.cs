@@ -31,7 +31,7 @@ namespace Twitter.Connector
 			string response = this.ExecuteRequest(builder, info, executionContext, "GET", url, new ItemBag(), null);
 
 			// Settings come back as one JSON object, so the root /json is used as the row path.
-			RunJsonQuery(response, "/json", builder.j());
+			RunJsonQuery(response, "/json", builder.GetUrl());
 		}
 		
 		public string I() {
@@ -71,7 +71,7 @@ namespace Twitter.Connector
 			string response = this.ExecuteRequest(builder, info, executionContext, "GET", url, new ItemBag(), null);
 
 			// Accounts sit in the data array of the response, so rows are read from /json/data.
-			RunJsonQuery(response, "/json/data", builder.j());
+			RunJsonQuery(response, "/json/data", builder.GetUrl());
 		}
 
 		public string I() {
@@ -107,7 +107,7 @@ namespace Twitter.Connector
 			
 			string response = this.ExecuteRequest(builder, info, executionContext, "GET", url, new ItemBag(), null);
 
-			RunPagedQuery(response, "/json/data", builder.j(), this);
+			RunPagedQuery(response, "/json/data", builder.GetUrl(), this);
 		}
 		
 		/// <summary>

@@ -145,7 +145,7 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
       mappings.Add("/json/request/params/end_time","end_time");
       mappings.Add("/json/request/params/entity","entitytype");
       mappings.Add("/json/request/params/placement","placement");
-      RunQuery(response, "/json/data", builder.j(), this, mappings);
+      RunQuery(response, "/json/data", builder.GetUrl(), this, mappings);
       // Clears the current row so that stale values from the last parsed record do not leak into
       // the emitted rows.
       Connection.GetOutput().RemoveValues(null);

@@ -71,7 +71,7 @@ internal class AudienceInsightsCommand: TwitterConnectorBase, ICommand, IResumab
       RequestBuilder builder = new RequestBuilder(request);
       string response = ExecuteRequest(builder,request,input,"GET",url,parameters,null);
       JsonReader reader = new JsonReader(Connection);
-      reader.SetSourceUrl(builder.j());
+      reader.SetSourceUrl(builder.GetUrl());
       reader.Register(this);
       reader.V(true);
       reader.Y(response,null,"/json/data/*",true);

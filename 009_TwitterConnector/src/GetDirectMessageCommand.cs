@@ -50,7 +50,7 @@ internal class GetDirectMessageCommand: TwitterConnectorBase, ICommand
       RequestBuilder builder = new RequestBuilder(request);
       string response = ExecuteRequest(builder,request,input,"GET",url,parameters,null);
       // A single event object is read from /json/event, not a list.
-      RunJsonQuery(response,"/json/event",builder.j());
+      RunJsonQuery(response,"/json/event",builder.GetUrl());
       }
     public string Describe()
       {

@@ -65,7 +65,7 @@ internal class ListDirectMessagesCommand: TwitterConnectorBase, ICommand, IResum
       RequestInfo request = new RequestInfo(input);
       RequestBuilder builder = new RequestBuilder(request);
       string response = ExecuteRequest(builder,request,input,"GET",url,parameters,null);
-      RunPagedQuery(response,"/json/events",builder.j(),this);
+      RunPagedQuery(response,"/json/events",builder.GetUrl(),this);
       }
     public string Describe()
       {

@@ -73,7 +73,7 @@ internal class SendDirectMessageCommand: TwitterConnectorBase, ICommand
       RequestBuilder builder = new RequestBuilder(request);
       string body = BuildMessageBody(parameters);
       string response = ExecuteRequest(builder,request,input,"POST",url,parameters,body);
-      RunJsonQuery(response,"/json/event",builder.j());
+      RunJsonQuery(response,"/json/event",builder.GetUrl());
       }
     /// <summary>
     /// Builds the event JSON body. The attachment path is extended only when a media id exists.

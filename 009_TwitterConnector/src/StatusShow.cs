@@ -49,7 +49,7 @@ namespace Twitter.Connector {
         //Call webClient with our settings for a response
         string response = this.ExecuteRequest(currentParser, jsonFactory, evdefen, "GET", url, headers, null);
                 // Results are read from the root "/json" node of the response.
-                this.RunJsonQuery(response, "/json",currentParser.j());
+                this.RunJsonQuery(response, "/json",currentParser.GetUrl());
     }
 
     #pragma warning disable 108

@@ -131,7 +131,7 @@ namespace Twitter.Connector {
                 RequestBuilder currentParser = new RequestBuilder(jsonFactory);
                 //Call webClient with our settings for a response
                 string response = this.ExecuteRequest(currentParser, jsonFactory, evdefen, "POST", url, headers, null);
-                this.RunJsonQuery(response, "/json",currentParser.j());
+                this.RunJsonQuery(response, "/json",currentParser.GetUrl());
     }
 
     /// <summary>

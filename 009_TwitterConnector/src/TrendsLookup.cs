@@ -63,7 +63,7 @@ namespace Twitter.Connector {
                   //Call webClient asking for closest woeid
                   string response = this.ExecuteRequest(currentParser, jsonFactory, evdefen, "GET", url, headers, null);
                   //Get the closest woeid: do not run interval stuff.
-                  RunPagedQuery(response, "/json", currentParser.j(),this);
+                  RunPagedQuery(response, "/json", currentParser.GetUrl(),this);
                 }else
                 {
                     // With a caller woeid, country and countryCode stay empty in the output.
@@ -83,7 +83,7 @@ namespace Twitter.Connector {
                 //Call webClient asking for trend values with the woeid
                 string trendsResponse = this.ExecuteRequest(currentParser, jsonFactory, evdefen, "GET", url, headers, null);
                 //Get the trend data: run intervaul stuff.
-                RunQuery(trendsResponse, "/json/trends", currentParser.j(),this,namespaces);
+                RunQuery(trendsResponse, "/json/trends", currentParser.GetUrl(),this,namespaces);
               }
 
     /// <summary>

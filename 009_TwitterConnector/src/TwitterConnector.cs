@@ -53,7 +53,7 @@ namespace Twitter.Connector
         internal bool IsInterrupted() { return interrupted; }
 
         /// <summary>The URL of the last request: the source the rows are read from.</summary>
-        public string j() { return url; }
+        public string GetUrl() { return url; }
         public string GetResponse() { return url; }
         public string GetResultPath() { return url; }
         public string GetFilterSpec() { return url; }

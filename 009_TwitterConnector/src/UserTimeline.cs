@@ -77,7 +77,7 @@ namespace Twitter.Connector {
                 //Call webClient with our settings for a response
                 string response = this.ExecuteRequest(currentParser, jsonFactory, evdefen, "GET", url, headers, null);
                 // Passing this lets the paged query call back into UpdatePagination for each page.
-                this.RunPagedQuery(response, "/json",currentParser.j(),this);
+                this.RunPagedQuery(response, "/json",currentParser.GetUrl(),this);
   }
 
 	   #pragma warning disable 108
