@@ -68,7 +68,7 @@ namespace Twitter.Connector
 
     /// <summary>
     /// Checks a response that gave no rows for an error of the service, by the error paths stored
-    /// on the request (StringHelper.SetErrorPaths). U is the error text, "" when there is none.
+    /// on the request (StringHelper.SetErrorPaths). GetError is the error text, "" when there is none.
     /// </summary>
     internal class HttpClientRequest
     {
@@ -84,12 +84,12 @@ namespace Twitter.Connector
         }
 
         /// <summary>Whether the content is JSON.</summary>
-        public void E(bool isJson) { json = isJson; }
+        public void SetIsJson(bool isJson) { json = isJson; }
 
         /// <summary>The content to check.</summary>
-        public void M(byte[] data) { content = System.Text.Encoding.UTF8.GetString(data); }
+        public void SetContent(byte[] data) { content = System.Text.Encoding.UTF8.GetString(data); }
 
-        public string U()
+        public string GetError()
         {
             if (!json || StringHelper.IsNullOrEmpty(content.Trim()))
                 return "";
@@ -228,8 +228,8 @@ namespace Twitter.Connector
                 {
                     Status(text);
                     HttpClientRequest check = new HttpClientRequest(target, new RequestInfo(settings));
-                    check.M(System.Text.Encoding.UTF8.GetBytes(text));
-                    string error = check.U();
+                    check.SetContent(System.Text.Encoding.UTF8.GetBytes(text));
+                    string error = check.GetError();
                     throw new ConnectorException(((int)response.StatusCode).ToString(CultureInfo.InvariantCulture),
                         StringHelper.IsNullOrEmpty(error) ? (int)response.StatusCode + " " + response.StatusDescription : error);
                 }

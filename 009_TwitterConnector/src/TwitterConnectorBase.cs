@@ -244,13 +244,13 @@ namespace Twitter.Connector
 		/// </summary>
 		protected internal void VerifyResponse(string source, string response) {
 			HttpClientRequest request = new HttpClientRequest(source, new RequestInfo(Connection.GetExecutionContext()));
-			request.E(true);
-			request.M(StringHelper.GetUtf8Bytes(response));
+			request.SetIsJson(true);
+			request.SetContent(StringHelper.GetUtf8Bytes(response));
 			
-			bool empty = StringHelper.IsNullOrEmpty(request.U());
+			bool empty = StringHelper.IsNullOrEmpty(request.GetError());
 			
 			if(!empty) {
-				throw new ConnectorException("500", request.U());
+				throw new ConnectorException("500", request.GetError());
 			}			
 		}
 		
