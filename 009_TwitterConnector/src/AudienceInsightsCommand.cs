@@ -74,10 +74,10 @@ internal class AudienceInsightsCommand: TwitterConnectorBase, ICommand, IResumab
       reader.SetSourceUrl(builder.GetUrl());
       reader.Register(this);
       reader.V(true);
-      reader.Y(response,null,"/json/data/*",true);
+      reader.ReadRows(response,null,"/json/data/*",true);
       // When nothing was parsed, the raw response is checked, so an error payload surfaces instead
       // of an empty result.
-      if(reader.p() == 0)
+      if(reader.RowCount() == 0)
         {
         VerifyResponse("json",response);
         }

@@ -47,18 +47,18 @@ namespace Twitter.Connector
         public void l(bool value) { }
 
         /// <summary>The rows read so far.</summary>
-        public IResultSink<ExecutionContext2> l() { return rows; }
+        public IResultSink<ExecutionContext2> GetRows() { return rows; }
 
-        public int p() { return rows.Count(); }
+        public int RowCount() { return rows.Count(); }
 
         /// <summary>Reads the rows at path without emitting them.</summary>
-        public void E(string text, string path)
+        public void ReadRows(string text, string path)
         {
             Read(text, new ItemBag(), path, false);
         }
 
         /// <summary>Reads the rows at path and, with emit, writes each to the context.</summary>
-        public void Y(string text, ItemBag paging, string path, bool emit)
+        public void ReadRows(string text, ItemBag paging, string path, bool emit)
         {
             Read(text, paging ?? new ItemBag(), path, emit);
         }
@@ -475,9 +475,9 @@ namespace Twitter.Connector
             this.context = context;
         }
 
-        public IResultSink<ExecutionContext2> U() { return rows; }
+        public IResultSink<ExecutionContext2> GetRows() { return rows; }
 
-        public void E(string text, string path)
+        public void ReadRows(string text, string path)
         {
             XmlDocument doc = new XmlDocument();
             doc.LoadXml(text);

@@ -64,12 +64,12 @@ internal class TwitterAuthCommand : ICommand
                             if (connector.Status().StartsWith("<?xml"))
                             {
                                 XmlReader xmlReader = new XmlReader(context);
-                                xmlReader.E(connector.Status(), "/errors");
-                                throw new ConnectorException(xmlReader.U().Get(0).GetValue("error@code"), xmlReader.U().Get(0).GetValue("error"));
+                                xmlReader.ReadRows(connector.Status(), "/errors");
+                                throw new ConnectorException(xmlReader.GetRows().Get(0).GetValue("error@code"), xmlReader.GetRows().Get(0).GetValue("error"));
                             }
                             JsonReader jsonReader = new JsonReader(context);
-                            jsonReader.E(connector.Status(), "/errors");
-                            throw new ConnectorException(jsonReader.l().Get(0).GetValue("code"), jsonReader.l().Get(0).GetValue("message"));
+                            jsonReader.ReadRows(connector.Status(), "/errors");
+                            throw new ConnectorException(jsonReader.GetRows().Get(0).GetValue("code"), jsonReader.GetRows().Get(0).GetValue("message"));
                         }
                     }
                     else

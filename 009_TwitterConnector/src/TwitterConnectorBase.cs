@@ -317,20 +317,20 @@ namespace Twitter.Connector
 			}
 			
 			reader.Register(resumable);
-			reader.Y(response, paging, path, true);
+			reader.ReadRows(response, paging, path, true);
 
 			// When the reader yields nothing, the response is checked for an error instead.
 			// Otherwise an errors_message on the first row turns the whole result into a 500
 			// error.
-			flag = !(reader.p() == 0);
+			flag = !(reader.RowCount() == 0);
 			if (!flag) {
 				VerifyResponse(source, response);
 			}
 			else {
-				flag = StringHelper.IsNullOrEmpty(reader.l().Get(0).GetValue("errors_message"));
+				flag = StringHelper.IsNullOrEmpty(reader.GetRows().Get(0).GetValue("errors_message"));
 				
 				if(!flag) {
-				   throw new ConnectorException("500", reader.l().Get(0).GetValue("errors_message"));
+				   throw new ConnectorException("500", reader.GetRows().Get(0).GetValue("errors_message"));
 				}
 			}
 		}
