@@ -181,41 +181,41 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
       DateTimeValue result;
       if(StringHelper.IsNullOrEmpty(start) && StringHelper.IsNullOrEmpty(end))
         {
-        endTime = DateTimeValue.U();
-        startTime = DateTimeValue.U();
-        startTime.Y( -7);
+        endTime = DateTimeValue.Now();
+        startTime = DateTimeValue.Now();
+        startTime.AddDays( -7);
         }
       else if(!StringHelper.IsNullOrEmpty(start) && StringHelper.IsNullOrEmpty(end))
         {
-        startTime = DateTimeValue.N(start,false,true);
-        endTime = DateTimeValue.N(start,false,true);
-        endTime.Y(7);
+        startTime = DateTimeValue.Parse(start,false,true);
+        endTime = DateTimeValue.Parse(start,false,true);
+        endTime.AddDays(7);
         }
       else if(StringHelper.IsNullOrEmpty(start) && !StringHelper.IsNullOrEmpty(end))
         {
-        endTime = DateTimeValue.N(end,false,true);
-        startTime = DateTimeValue.N(end,false,true);
-        startTime.Y( -7);
+        endTime = DateTimeValue.Parse(end,false,true);
+        startTime = DateTimeValue.Parse(end,false,true);
+        startTime.AddDays( -7);
         }
       else
         {
-        startTime = DateTimeValue.N(start,false,true);
-        endTime = DateTimeValue.N(end,false,true);
+        startTime = DateTimeValue.Parse(start,false,true);
+        endTime = DateTimeValue.Parse(end,false,true);
         }
       // The window may not be longer than seven days.
-      if(endTime.f(startTime,0) > 7) 
+      if(endTime.DaysSince(startTime,0) > 7) 
       	throw ErrorMessages.CreateException("500", "Time window must not exceed 7 days. Please correct the values of StartTime and EndTime fields.", new object[0]);
       // When a timezone is known, the bounds are shifted into it and then truncated, so they line
       // up with that account's day boundaries.
       if(!StringHelper.IsNullOrEmpty(timezone))
         {
-        startTime = DateTimeValue.Y(startTime,timezone);
-        endTime = DateTimeValue.Y(endTime,timezone);
-        startTime = DateTimeValue.l(startTime.M(),timezone);
-        endTime = DateTimeValue.l(endTime.M(),timezone);
+        startTime = DateTimeValue.ToTimeZone(startTime,timezone);
+        endTime = DateTimeValue.ToTimeZone(endTime,timezone);
+        startTime = DateTimeValue.StartOfDay(startTime.ToUnixMilliseconds(),timezone);
+        endTime = DateTimeValue.StartOfDay(endTime.ToUnixMilliseconds(),timezone);
         }
-      requestParams.Add("start_time",startTime.Ax(timeFormat));
-      requestParams.Add("end_time",endTime.Ax(timeFormat));
+      requestParams.Add("start_time",startTime.Format(timeFormat));
+      requestParams.Add("end_time",endTime.Format(timeFormat));
       return result = startTime;
       }
     /// <summary>
@@ -226,10 +226,10 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
       {
       // Lifetime-value conversion metrics are requested only for windows that start after this
       // fixed instant.
-      DateTimeValue cutoff = DateTimeValue.T(1436832000,false);
+      DateTimeValue cutoff = DateTimeValue.FromUnixSeconds(1436832000,false);
       bool lifetimeValue = false;
       string groups;
-      if(startTime.AH(cutoff) > 0) 
+      if(startTime.CompareTo(cutoff) > 0) 
       	lifetimeValue = true;
       if(StringHelper.EqualsIgnoreCase(entity,"ACCOUNT"))
         {
@@ -303,17 +303,17 @@ internal class AccountStatsCommand: TwitterConnectorBase, ICommand, IResumable
           context.SetOutput("id",id);
           // Bucket bounds count forward from the window start: with DAY, index 2 covers start+2d
           // through start+3d; otherwise the step is one hour.
-          DateTimeValue rowStart = DateTimeValue.B(start);
-          DateTimeValue rowEnd = DateTimeValue.B(start);
+          DateTimeValue rowStart = DateTimeValue.Parse(start);
+          DateTimeValue rowEnd = DateTimeValue.Parse(start);
           if(StringHelper.EqualsIgnoreCase(granularity,"DAY"))
             {
-            rowStart.Y(index);
-            rowEnd.Y(index + 1);
+            rowStart.AddDays(index);
+            rowEnd.AddDays(index + 1);
             }
           else
             {
-            rowStart.V(index);
-            rowEnd.V(index + 1);
+            rowStart.AddHours(index);
+            rowEnd.AddHours(index + 1);
             }
           context.SetOutput("StartTime",rowStart.ToString());
           context.SetOutput("EndTime",rowEnd.ToString());

@@ -1108,7 +1108,7 @@ namespace Twitter.Connector {
             col.SetValue("ConnectionId", task.ConnectionId);
             col.SetValue("Sql", task.Sql);
             col.SetValue("IsRunning", task.Running ? "true" : "false");
-            col.SetValue("StartTime", (task.StartTime == null) ? null : task.StartTime.Ax("yyyy-MM-dd HH:mm:ss"));
+            col.SetValue("StartTime", (task.StartTime == null) ? null : task.StartTime.Format("yyyy-MM-dd HH:mm:ss"));
             col.SetValue("AffectedRows", "" + task.RowsAffected);
             return col;
         }
@@ -1139,10 +1139,10 @@ namespace Twitter.Connector {
                 if (task.LastModTime() != null) {
                     // Timestamps use "yyyy-MM-dd'T'HH:mm:ssZ". Cells whose source value is null
                     // are left unset.
-                    col.SetValue("LastModTime", task.LastModTime().Ax("yyyy-MM-dd'T'HH:mm:ssZ"));
+                    col.SetValue("LastModTime", task.LastModTime().Format("yyyy-MM-dd'T'HH:mm:ssZ"));
                 }
                 if (task.LastRunTime() != null) {
-                    col.SetValue("LastRunTime", task.LastRunTime().Ax("yyyy-MM-dd'T'HH:mm:ssZ"));
+                    col.SetValue("LastRunTime", task.LastRunTime().Format("yyyy-MM-dd'T'HH:mm:ssZ"));
                 }
                 col.SetValue("AffectedRows", "" + task.AffectedRows());
                 if (task.Info() != null) {

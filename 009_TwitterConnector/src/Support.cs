@@ -150,10 +150,9 @@ namespace Twitter.Connector
     }
 
     /// <summary>
-    /// A point in time with the date arithmetic the ads statistics use: U now, N and B parse, T
-    /// from Unix seconds; Y adds days, V hours; f is the difference in days, AH compares; the
-    /// static Y moves it into a time zone, l gives the start of its day there; M is Unix
-    /// milliseconds, Ax formats.
+    /// A point in time with the date arithmetic the ads statistics use: Now, Parse, FromUnixSeconds;
+    /// AddDays, AddHours; DaysSince is the difference in days, CompareTo compares; ToTimeZone moves
+    /// it into a time zone, StartOfDay gives the start of its day there; ToUnixMilliseconds, Format.
     /// </summary>
     internal class DateTimeValue
     {
@@ -168,61 +167,61 @@ namespace Twitter.Connector
             this.value = value;
         }
 
-        public static DateTimeValue U()
+        public static DateTimeValue Now()
         {
             return new DateTimeValue(DateTimeOffset.UtcNow);
         }
 
-        public static DateTimeValue N(string text, bool local, bool lenient)
+        public static DateTimeValue Parse(string text, bool local, bool lenient)
         {
             return new DateTimeValue(DateTimeOffset.Parse(text, CultureInfo.InvariantCulture,
                 local ? DateTimeStyles.AssumeLocal : DateTimeStyles.AssumeUniversal));
         }
 
-        public static DateTimeValue B(string text)
+        public static DateTimeValue Parse(string text)
         {
-            return N(text, false, true);
+            return Parse(text, false, true);
         }
 
-        public static DateTimeValue T(long unixSeconds, bool local)
+        public static DateTimeValue FromUnixSeconds(long unixSeconds, bool local)
         {
             DateTimeOffset t = new DateTimeOffset(1970, 1, 1, 0, 0, 0, TimeSpan.Zero).AddSeconds(unixSeconds);
             return new DateTimeValue(local ? t.ToLocalTime() : t);
         }
 
-        public void Y(int days) { value = value.AddDays(days); }
-        public void V(int hours) { value = value.AddHours(hours); }
+        public void AddDays(int days) { value = value.AddDays(days); }
+        public void AddHours(int hours) { value = value.AddHours(hours); }
 
         /// <summary>Whole days from other to this.</summary>
-        public int f(DateTimeValue other, int unused)
+        public int DaysSince(DateTimeValue other, int unused)
         {
             return (int)(value - other.value).TotalDays;
         }
 
-        public int AH(DateTimeValue other)
+        public int CompareTo(DateTimeValue other)
         {
             return value.CompareTo(other.value);
         }
 
-        public static DateTimeValue Y(DateTimeValue time, string timeZone)
+        public static DateTimeValue ToTimeZone(DateTimeValue time, string timeZone)
         {
             TimeZoneInfo zone = TimeZoneInfo.FindSystemTimeZoneById(timeZone);
             return new DateTimeValue(TimeZoneInfo.ConvertTime(time.value, zone));
         }
 
-        public long M()
+        public long ToUnixMilliseconds()
         {
             return (long)(value - new DateTimeOffset(1970, 1, 1, 0, 0, 0, TimeSpan.Zero)).TotalMilliseconds;
         }
 
-        public static DateTimeValue l(long unixMillis, string timeZone)
+        public static DateTimeValue StartOfDay(long unixMillis, string timeZone)
         {
             TimeZoneInfo zone = TimeZoneInfo.FindSystemTimeZoneById(timeZone);
             DateTimeOffset t = TimeZoneInfo.ConvertTime(new DateTimeOffset(1970, 1, 1, 0, 0, 0, TimeSpan.Zero).AddMilliseconds(unixMillis), zone);
             return new DateTimeValue(new DateTimeOffset(t.Year, t.Month, t.Day, 0, 0, 0, t.Offset));
         }
 
-        public string Ax(string format)
+        public string Format(string format)
         {
             return value.ToString(format, CultureInfo.InvariantCulture);
         }
