@@ -82,15 +82,15 @@ internal class SendDirectMessageCommand: TwitterConnectorBase, ICommand
       {
       string path = "/json/event";
       JsonBuilder json = new JsonBuilder();
-      json.J(path + "/type","\"message_create\"");
+      json.Add(path + "/type","\"message_create\"");
       path += "/message_create";
-      json.J(path + "/target/recipient_id","\"" + parameters.Get("user_id") + "\"");
-      json.J(path + "/message_data/text","\"" + EscapeJson(parameters.Get("text") as string) + "\"");
+      json.Add(path + "/target/recipient_id","\"" + parameters.Get("user_id") + "\"");
+      json.Add(path + "/message_data/text","\"" + EscapeJson(parameters.Get("text") as string) + "\"");
       if(!StringHelper.IsNullOrEmpty((string)parameters.Get("media_id")))
         {
         path += "/message_data/attachment";
-        json.J(path + "/type",   "\"media\"");
-        json.J(path + "/media/id","\"" + parameters.Get("media_id") + "\"");
+        json.Add(path + "/type",   "\"media\"");
+        json.Add(path + "/media/id","\"" + parameters.Get("media_id") + "\"");
         }
       string body = json.ToString();
       return body;

@@ -8,7 +8,7 @@ namespace Twitter.Connector
     /// <summary>
     /// Reads single values out of a JSON response by path ("/json/resources/[1]/[2]/remaining";
     /// [n] is the n-th member or element, 1-based). SetXPath moves to a node; Size counts its
-    /// members, GetElementName names it; r says whether a path exists, F moves to it, U gives the
+    /// members, GetElementName names it; HasPath says whether a path exists; GetJson gives the
     /// current node's JSON text.
     /// </summary>
     internal class JsonExtractor : IDisposable
@@ -40,12 +40,7 @@ namespace Twitter.Connector
             currentName = name;
         }
 
-        public void F(string path)
-        {
-            SetXPath(path);
-        }
-
-        public bool r(string path)
+        public bool HasPath(string path)
         {
             string name;
             return root != null && Navigate(path, out name) != null;
@@ -65,7 +60,7 @@ namespace Twitter.Connector
             return currentName;
         }
 
-        public string U()
+        public string GetJson()
         {
             return JsonReader.ToJson(current);
         }
@@ -113,7 +108,7 @@ namespace Twitter.Connector
     {
         private readonly List<KeyValuePair<string, object>> root = new List<KeyValuePair<string, object>>();
 
-        public void J(string path, string jsonValue)
+        public void Add(string path, string jsonValue)
         {
             string[] segments = path.Split(new char[] { '/' }, StringSplitOptions.RemoveEmptyEntries);
             List<KeyValuePair<string, object>> node = root;

@@ -157,11 +157,11 @@ namespace Twitter.Connector
 		protected internal string ReadUnquotedValue(string key, JsonExtractor extractor) {
 			string value = "null";
 	
-			if(extractor.r(key)) {
+			if(extractor.HasPath(key)) {
 				try {
-					extractor.F(key);
+					extractor.SetXPath(key);
 					
-					string text = extractor.U();
+					string text = extractor.GetJson();
 					
 					// A quoted string such as "abc" (five characters) is cut to the range from
 					// index 1 to 4, which gives abc; unquoted text such as numbers or true is
