@@ -73,7 +73,7 @@ namespace Twitter.Connector
             context.SetObject("connection", connection);
             context.SetObject("query", query);
             context.SetObject("parameters", parameters);
-            context.SetObject("statestore", connection.oo());
+            context.SetObject("statestore", connection.GetStateStore());
             List<ExecutionContext2> rows = new List<ExecutionContext2>();
             foreach (Match step in Step.Matches(Part(script, method)))
             {

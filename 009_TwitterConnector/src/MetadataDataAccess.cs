@@ -777,7 +777,7 @@ namespace Twitter.Connector {
                 description.PseudoColumns = true;
                 // ShowAPICallColumn adds an extra column to the description. It is off unless the
                 // connection enables it.
-                if (this.connection.bx("ShowAPICallColumn", false)) {
+                if (this.connection.GetBooleanProperty("ShowAPICallColumn", false)) {
                     description.ApiCallColumn = true;
                 }
                 try {

@@ -253,12 +253,12 @@ namespace Twitter.Connector
         }
 
         /// <summary>A property as a boolean, def when it is empty.</summary>
-        public bool bx(string name, bool def)
+        public bool GetBooleanProperty(string name, bool def)
         {
             return StringHelper.ParseBoolean(GetConnectionProperty(name), def);
         }
 
-        public IStateStore oo()
+        public IStateStore GetStateStore()
         {
             return store;
         }

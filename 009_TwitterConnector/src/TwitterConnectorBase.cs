@@ -346,7 +346,7 @@ namespace Twitter.Connector
 			if (!missing) {
 				accountId = context.GetInput("accountId");
 			} else {
-				IStateStore store = ((ConnectionInfo)context.GetObject("connection")).oo();
+				IStateStore store = ((ConnectionInfo)context.GetObject("connection")).GetStateStore();
 
 				IValueHolder cached = store.Get("accountId");
 				

@@ -372,7 +372,7 @@ namespace Twitter.Connector{
         if (!this.SqlOptions.IsPushdownSupported()) {
           this.RowLimit = 0;
         } else if (this.Query.GetStatementType() == EvdeFen.Sql.StatementType.SELECT) {
-          if (!this.Connection.bx("supportenhancedsql", true) || this.Query.GetSelect().GetCriteria() == null) {
+          if (!this.Connection.GetBooleanProperty("supportenhancedsql", true) || this.Query.GetSelect().GetCriteria() == null) {
             if (this.RowLimit > 0) {
               if (this.Query.GetSelect().GetLimit() > 0 && this.Query.GetSelect().GetLimit() < this.RowLimit) {
                 this.RowLimit = this.Query.GetSelect().GetLimit();
