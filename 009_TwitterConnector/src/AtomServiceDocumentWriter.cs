@@ -70,10 +70,10 @@ namespace Twitter.Connector
         protected internal virtual void WriteWorkspaceItem(string pType, string pCollection)
 		{
             F.Append(DoubleIndent+"<"+pType+" href=\"");
-            F.Append(Helpers.o(pCollection));
+            F.Append(Helpers.EscapeXml(pCollection));
             F.Append("\">\r\n");
             F.Append(TripleIndent + "<atom:title>");
-            F.Append(Helpers.o(pCollection));
+            F.Append(Helpers.EscapeXml(pCollection));
             F.Append("</atom:title>\r\n");
             F.Append(DoubleIndent + "</" + pType + ">\r\n");
 		}

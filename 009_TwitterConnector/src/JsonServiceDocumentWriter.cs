@@ -29,15 +29,15 @@ namespace Twitter.Connector
 
 				if (this.ODataVersion > Version3)
 				{
-					F.Append("{\"name\":\"").Append(JsonEscaper.X(pRow.GetValue("odata:name"))).Append("\",\"kind\":\"").Append(JsonEscaper.X(pRow.GetValue("odata:kind"))).Append("\",\"url\":\"").Append(JsonEscaper.X(StringHelper.StripBrackets(pRow.GetValue("odata:name")))).Append("\"}");
+					F.Append("{\"name\":\"").Append(JsonEscaper.Escape(pRow.GetValue("odata:name"))).Append("\",\"kind\":\"").Append(JsonEscaper.Escape(pRow.GetValue("odata:kind"))).Append("\",\"url\":\"").Append(JsonEscaper.Escape(StringHelper.StripBrackets(pRow.GetValue("odata:name")))).Append("\"}");
 				}
 				else if (this.ODataVersion > Version2)
 				{
-					F.Append("{\"name\":\"").Append(JsonEscaper.X(pRow.GetValue("odata:name"))).Append("\",\"url\":\"").Append(JsonEscaper.X(StringHelper.StripBrackets(pRow.GetValue("odata:name")))).Append("\"}");
+					F.Append("{\"name\":\"").Append(JsonEscaper.Escape(pRow.GetValue("odata:name"))).Append("\",\"url\":\"").Append(JsonEscaper.Escape(StringHelper.StripBrackets(pRow.GetValue("odata:name")))).Append("\"}");
 				}
 				else
 				{
-					F.Append("\"").Append(JsonEscaper.X(StringHelper.StripBrackets(pRow.GetValue("odata:name")))).Append("\"");
+					F.Append("\"").Append(JsonEscaper.Escape(StringHelper.StripBrackets(pRow.GetValue("odata:name")))).Append("\"");
 				}
 				entryCount++;
 

@@ -39,8 +39,8 @@ namespace Twitter.Connector
 		{
 			TextBuilder row = new TextBuilder();
 			row.Append("\n   <Row ss:AutoFitHeight='0'>");
-			row.Append("\n    <Cell><Data ss:Type='String'>" + Helpers.o(name) + "</Data></Cell>");
-			row.Append("\n    <Cell><Data ss:Type='String'>" + Helpers.o(value) + "</Data></Cell>");
+			row.Append("\n    <Cell><Data ss:Type='String'>" + Helpers.EscapeXml(name) + "</Data></Cell>");
+			row.Append("\n    <Cell><Data ss:Type='String'>" + Helpers.EscapeXml(value) + "</Data></Cell>");
 			row.Append("\n   </Row>");
 			return row;
 		}
@@ -139,7 +139,7 @@ namespace Twitter.Connector
 					{
 						postString += "&amp;";
 					}
-					string encodedKey = Helpers.o(key);
+					string encodedKey = Helpers.EscapeXml(key);
 					postString = postString + encodedKey + "=[&quot;" + encodedKey + (j + 1) + "&quot;,&quot;" + encodedKey + "&quot;]";
 					first = false;
 				}
@@ -166,7 +166,7 @@ namespace Twitter.Connector
 				{
 					postString += "&amp;";
 				}
-				string encodedName = Helpers.o(argument.f);
+				string encodedName = Helpers.EscapeXml(argument.f);
 				postString = postString + encodedName + "=[&quot;" + encodedName + "&quot;,&quot;" + encodedName + "&quot;]";
 				first = false;
 			}
@@ -242,7 +242,7 @@ namespace Twitter.Connector
 			{
 				string name = (string)names.Get(i);
 				sheet.Append("\n    <Parameter>");
-				sheet.Append("\n     <Name>" + Helpers.o(name) + (i + 1) + "</Name>");
+				sheet.Append("\n     <Name>" + Helpers.EscapeXml(name) + (i + 1) + "</Name>");
 				sheet.Append("\n     <SQLType>Character</SQLType>");
 				sheet.Append("\n     <ParameterType>Formula</ParameterType>");
 				sheet.Append("\n     <Formula>" + GetOperationName() + "!R" + (i + 2) + "C2</Formula>");
@@ -1174,7 +1174,7 @@ namespace Twitter.Connector
 						{
 							if(!IsSafeValue(value))
 							{
-								throw ExceptionFactory.Y(serviceName, "Invalid input for attribute {0} to operation {1}.", new object[] { argument.f, GetOperationName() });
+								throw ExceptionFactory.Create(serviceName, "Invalid input for attribute {0} to operation {1}.", new object[] { argument.f, GetOperationName() });
 							}
 						}
 					}
@@ -1213,7 +1213,7 @@ namespace Twitter.Connector
 							{
 								if(!IsSafeValue(value))
 								{
-									throw ExceptionFactory.Y(serviceName, "Invalid input for attribute {0} to operation {1}.", new object[] { argument.f, GetOperationName() });
+									throw ExceptionFactory.Create(serviceName, "Invalid input for attribute {0} to operation {1}.", new object[] { argument.f, GetOperationName() });
 								}
 							}
 						}
@@ -1282,7 +1282,7 @@ namespace Twitter.Connector
 				KnownAttribute attribute = Helpers.hV(attributeName);
 				if(attribute == null)
 				{
-					throw ExceptionFactory.Y(serviceName, "The inputs could not be processed. An invalid attribute name '{0}' was used.", new object[] { argument.f });
+					throw ExceptionFactory.Create(serviceName, "The inputs could not be processed. An invalid attribute name '{0}' was used.", new object[] { argument.f });
 				}
 				if(!attribute.bls && !attribute.t)
 				{
@@ -1311,20 +1311,20 @@ namespace Twitter.Connector
 							}
 							if(index == argument.B.Count())
 							{
-								throw ExceptionFactory.Y(serviceName, "The operation {0} expects one of the following as a value for the attribute {1}'. The eligible values are: {2}.", new object[] { GetOperationName(), argument.f, allowed });
+								throw ExceptionFactory.Create(serviceName, "The operation {0} expects one of the following as a value for the attribute {1}'. The eligible values are: {2}.", new object[] { GetOperationName(), argument.f, allowed });
 							}
 						}
 						if(IsValidationEnabled(Validate) || IsValidationEnabled(argument.U))
 						{
 							if(!IsSafeValue(value))
 							{
-								throw ExceptionFactory.Y(serviceName, "Invalid input for attribute {0} to operation {1}.", new object[] { argument.f, GetOperationName() });
+								throw ExceptionFactory.Create(serviceName, "Invalid input for attribute {0} to operation {1}.", new object[] { argument.f, GetOperationName() });
 							}
 						}
 					}
 					else if(count > 1)
 					{
-						throw ExceptionFactory.Y(serviceName, "The operation {0} expects a single value for the attribute {1}. More than one value was provided.", new object[] { GetOperationName(), argument.f });
+						throw ExceptionFactory.Create(serviceName, "The operation {0} expects a single value for the attribute {1}. More than one value was provided.", new object[] { GetOperationName(), argument.f });
 					}
 					if(!found && !Helpers.IsNullOrEmpty(argument.t))
 					{
@@ -1347,7 +1347,7 @@ namespace Twitter.Connector
 					}
 					if(argument.j && !found)
 					{
-						throw ExceptionFactory.Y(serviceName, "The attribute {0} is required by {1}.", new object[] { argument.f, GetOperationName() });
+						throw ExceptionFactory.Create(serviceName, "The attribute {0} is required by {1}.", new object[] { argument.f, GetOperationName() });
 					}
 					if(found)
 					{
@@ -1359,7 +1359,7 @@ namespace Twitter.Connector
 					ItemList list = input.yQ(attribute.w, true);
 					if(argument.j && (list == null || list.Count() == 0))
 					{
-						throw ExceptionFactory.Y(serviceName, "The attribute {0} is required by {1}.", new object[] { argument.f, GetOperationName() });
+						throw ExceptionFactory.Create(serviceName, "The attribute {0} is required by {1}.", new object[] { argument.f, GetOperationName() });
 					}
 					if(list != null)
 					{
@@ -1384,14 +1384,14 @@ namespace Twitter.Connector
 								}
 								if(index == argument.B.Count())
 								{
-									throw ExceptionFactory.Y(serviceName, "The operation {0} expects one of the following as a value for the attribute {1}. The eligible values are: {2}.", new object[] { GetOperationName(), argument.f, allowed });
+									throw ExceptionFactory.Create(serviceName, "The operation {0} expects one of the following as a value for the attribute {1}. The eligible values are: {2}.", new object[] { GetOperationName(), argument.f, allowed });
 								}
 							}
 							if(IsValidationEnabled(Validate) || IsValidationEnabled(argument.U))
 							{
 								if(!IsSafeValue(value))
 								{
-									throw ExceptionFactory.Y(serviceName, "Invalid input for attribute {0} to operation {1}.", new object[] { argument.f, GetOperationName() });
+									throw ExceptionFactory.Create(serviceName, "Invalid input for attribute {0} to operation {1}.", new object[] { argument.f, GetOperationName() });
 								}
 							}
 						}
@@ -1403,7 +1403,7 @@ namespace Twitter.Connector
 					ItemList matches = input.yZ(argument.f, true);
 					if(argument.j && matches.Count() == 0)
 					{
-						throw ExceptionFactory.Y(serviceName, "At least one attribute matching {0} is required to call the operation {1}.", new object[] { argument.f, GetOperationName() });
+						throw ExceptionFactory.Create(serviceName, "At least one attribute matching {0} is required to call the operation {1}.", new object[] { argument.f, GetOperationName() });
 					}
 					for(int j = 0; j < matches.Count(); j++)
 					{
@@ -1428,14 +1428,14 @@ namespace Twitter.Connector
 									}
 									if(index == argument.B.Count())
 									{
-										throw ExceptionFactory.Y(serviceName, "The operation {0} expects one of the following as a value for the attribute {1}. The eligible values are: {2}.", new object[] { GetOperationName(), argument.f, allowed });
+										throw ExceptionFactory.Create(serviceName, "The operation {0} expects one of the following as a value for the attribute {1}. The eligible values are: {2}.", new object[] { GetOperationName(), argument.f, allowed });
 									}
 								}
 								if(IsValidationEnabled(Validate) || IsValidationEnabled(argument.U))
 								{
 									if(!IsSafeValue(value))
 									{
-										throw ExceptionFactory.Y(serviceName, "Invalid input for attribute {0} to operation {1}.", new object[] { name, GetOperationName() });
+										throw ExceptionFactory.Create(serviceName, "Invalid input for attribute {0} to operation {1}.", new object[] { name, GetOperationName() });
 									}
 								}
 							}
@@ -1635,10 +1635,10 @@ namespace Twitter.Connector
 				{
 					OperationArgument argument = (OperationArgument)Inputs.Get(i);
 					xml = xml + "<input name=\"" + argument.f + "\" ";
-					xml = xml + "description=\"" + Helpers.o(argument.L) + "\" ";
+					xml = xml + "description=\"" + Helpers.EscapeXml(argument.L) + "\" ";
 					if(!Helpers.IsNullOrEmpty(argument.J))
 					{
-						xml = xml + "default=\"" + Helpers.o(argument.J) + "\" ";
+						xml = xml + "default=\"" + Helpers.EscapeXml(argument.J) + "\" ";
 					}
 					if(!Helpers.IsNullOrEmpty(argument.t))
 					{
@@ -1708,8 +1708,8 @@ namespace Twitter.Connector
 				for(int i = 0; i < Attributes.Count(); i++)
 				{
 					OperationArgument argument = (OperationArgument)Attributes.Get(i);
-					xml = xml + "<attr name=\"" + Helpers.o(argument.f) + "\" ";
-					xml = xml + "description=\"" + Helpers.o(argument.L) + "\" ";
+					xml = xml + "<attr name=\"" + Helpers.EscapeXml(argument.f) + "\" ";
+					xml = xml + "description=\"" + Helpers.EscapeXml(argument.L) + "\" ";
 					if(!Helpers.IsNullOrEmpty(argument.V))
 					{
 						xml = xml + "style=\"" + argument.V + "\" ";
@@ -1747,7 +1747,7 @@ namespace Twitter.Connector
 							{
 								xml += ",";
 							}
-							xml += Helpers.o((string)argument.B.Get(j));
+							xml += Helpers.EscapeXml((string)argument.B.Get(j));
 						}
 						xml += "\" ";
 					}
@@ -1760,8 +1760,8 @@ namespace Twitter.Connector
 
 		public string BuildJsonInfo()
 		{
-			string json = "{\"name\":\"" + JsonEscaper.X(Title) + "\",";
-			json = json + "\"description\":\"" + JsonEscaper.X(GetDescription()) + "\",";
+			string json = "{\"name\":\"" + JsonEscaper.Escape(Title) + "\",";
+			json = json + "\"description\":\"" + JsonEscaper.Escape(GetDescription()) + "\",";
 			json += "\"methods\":[";
 			string[] methods = ByteEncoder.G(Methods, ",", true, false);
 			for(int i = 0; i < methods.Length; i++)
@@ -1770,7 +1770,7 @@ namespace Twitter.Connector
 				{
 					json += ",";
 				}
-				json = json + "\"" + JsonEscaper.X(methods[i]) + "\"";
+				json = json + "\"" + JsonEscaper.Escape(methods[i]) + "\"";
 			}
 			json += "],";
 			json += "\"attrs\": [";
@@ -1781,11 +1781,11 @@ namespace Twitter.Connector
 					json += ",";
 				}
 				OperationArgument argument = (OperationArgument)Attributes.Get(i);
-				json = json + "{\"name\":\"" + JsonEscaper.X(argument.f) + "\"";
-				json = json + ",\"description\":\"" + JsonEscaper.X(argument.L) + "\"";
-				json = json + ",\"alias\":\"" + JsonEscaper.X(argument.K) + "\"";
+				json = json + "{\"name\":\"" + JsonEscaper.Escape(argument.f) + "\"";
+				json = json + ",\"description\":\"" + JsonEscaper.Escape(argument.L) + "\"";
+				json = json + ",\"alias\":\"" + JsonEscaper.Escape(argument.K) + "\"";
 				json = json + ",\"key\":" + (argument.ble ? "true" : "false");
-				json = json + ",\"type\":\"" + JsonEscaper.X(argument.A) + "\"";
+				json = json + ",\"type\":\"" + JsonEscaper.Escape(argument.A) + "\"";
 				if(argument.B != null && argument.B.Count() > 0)
 				{
 					json += ",\"values\": [";
@@ -1795,7 +1795,7 @@ namespace Twitter.Connector
 						{
 							json += ",";
 						}
-						json = json + "\"" + JsonEscaper.X((string)argument.B.Get(j)) + "\"";
+						json = json + "\"" + JsonEscaper.Escape((string)argument.B.Get(j)) + "\"";
 					}
 					json += "]";
 				}
@@ -1810,14 +1810,14 @@ namespace Twitter.Connector
 					json += ",";
 				}
 				OperationArgument argument = (OperationArgument)Inputs.Get(i);
-				json = json + "{\"name\":\"" + JsonEscaper.X(argument.f) + "\"";
-				json = json + ",\"description\":\"" + JsonEscaper.X(argument.L) + "\"";
-				json = json + ",\"default\":\"" + JsonEscaper.X(argument.J) + "\"";
-				json = json + ",\"source\":\"" + JsonEscaper.X(argument.t) + "\"";
-				json = json + ",\"alias\":\"" + JsonEscaper.X(argument.K) + "\"";
+				json = json + "{\"name\":\"" + JsonEscaper.Escape(argument.f) + "\"";
+				json = json + ",\"description\":\"" + JsonEscaper.Escape(argument.L) + "\"";
+				json = json + ",\"default\":\"" + JsonEscaper.Escape(argument.J) + "\"";
+				json = json + ",\"source\":\"" + JsonEscaper.Escape(argument.t) + "\"";
+				json = json + ",\"alias\":\"" + JsonEscaper.Escape(argument.K) + "\"";
 				json = json + ",\"key\":" + (argument.ble ? "true" : "false");
 				json = json + ",\"required\":\"" + (argument.j ? "true" : "false") + "\"";
-				json = json + ",\"type\":\"" + JsonEscaper.X(argument.A) + "\"";
+				json = json + ",\"type\":\"" + JsonEscaper.Escape(argument.A) + "\"";
 				if(argument.B != null && argument.B.Count() > 0)
 				{
 					json += ",\"values\": [";
@@ -1827,7 +1827,7 @@ namespace Twitter.Connector
 						{
 							json += ",";
 						}
-						json = json + "\"" + JsonEscaper.X((string)argument.B.Get(j)) + "\"";
+						json = json + "\"" + JsonEscaper.Escape((string)argument.B.Get(j)) + "\"";
 					}
 					json += "]";
 				}
@@ -1842,10 +1842,10 @@ namespace Twitter.Connector
 					json += ",";
 				}
 				OperationArgument argument = (OperationArgument)Outputs.Get(i);
-				json = json + "{\"name\":\"" + JsonEscaper.X(argument.f) + "\"";
-				json = json + ",\"description\":\"" + JsonEscaper.X(argument.L) + "\"";
-				json = json + ",\"alias\":\"" + JsonEscaper.X(argument.K) + "\"";
-				json = json + ",\"type\":\"" + JsonEscaper.X(argument.A) + "\"";
+				json = json + "{\"name\":\"" + JsonEscaper.Escape(argument.f) + "\"";
+				json = json + ",\"description\":\"" + JsonEscaper.Escape(argument.L) + "\"";
+				json = json + ",\"alias\":\"" + JsonEscaper.Escape(argument.K) + "\"";
+				json = json + ",\"type\":\"" + JsonEscaper.Escape(argument.A) + "\"";
 				json += "}";
 			}
 			json += "]";
@@ -1919,10 +1919,10 @@ namespace Twitter.Connector
 			{
 				OperationArgument argument = (OperationArgument)Inputs.Get(i);
 				xml = xml + "<input name=\"" + argument.f + "\" ";
-				xml = xml + "description=\"" + Helpers.o(argument.L) + "\" ";
+				xml = xml + "description=\"" + Helpers.EscapeXml(argument.L) + "\" ";
 				if(argument.J != null)
 				{
-					xml = xml + "default=\"" + Helpers.o(argument.J) + "\" ";
+					xml = xml + "default=\"" + Helpers.EscapeXml(argument.J) + "\" ";
 				}
 				if(!Helpers.IsNullOrEmpty(argument.t))
 				{
@@ -1979,8 +1979,8 @@ namespace Twitter.Connector
 			for(int i = 0; i < Attributes.Count(); i++)
 			{
 				OperationArgument argument = (OperationArgument)Attributes.Get(i);
-				xml = xml + "<attr name=\"" + Helpers.o(argument.f) + "\" ";
-				xml = xml + "description=\"" + Helpers.o(argument.L) + "\" ";
+				xml = xml + "<attr name=\"" + Helpers.EscapeXml(argument.f) + "\" ";
+				xml = xml + "description=\"" + Helpers.EscapeXml(argument.L) + "\" ";
 				if(!Helpers.IsNullOrEmpty(argument.V))
 				{
 					xml = xml + "style=\"" + argument.V + "\" ";
@@ -2019,7 +2019,7 @@ namespace Twitter.Connector
 				}
 				if(!Helpers.IsNullOrEmpty(argument.J))
 				{
-					xml = xml + "default=\"" + Helpers.o(argument.J) + "\" ";
+					xml = xml + "default=\"" + Helpers.EscapeXml(argument.J) + "\" ";
 				}
 				if(argument.ble)
 				{
@@ -2038,7 +2038,7 @@ namespace Twitter.Connector
 						{
 							xml += ",";
 						}
-						xml += Helpers.o((string)argument.B.Get(j));
+						xml += Helpers.EscapeXml((string)argument.B.Get(j));
 					}
 					xml += "\" ";
 				}

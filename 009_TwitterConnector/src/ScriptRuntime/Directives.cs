@@ -158,7 +158,7 @@ namespace Twitter.Connector
                 text.Append(' ');
                 if (attribute.B().Length > 0)
                     text.Append(attribute.B()).Append(':');
-                text.Append(attribute.V()).Append("=\"").Append(Helpers.o(attribute.C())).Append('"');
+                text.Append(attribute.V()).Append("=\"").Append(Helpers.EscapeXml(attribute.C())).Append('"');
             }
             return text.Append("/>").ToString();
         }

@@ -165,7 +165,7 @@ namespace Twitter.Connector
         public void WriteError(ExecutionContext context, ConnectorException error)
         {
             BeginEntry(context, error);
-            F.Append("{\"error\":{\"message\":\"").Append(JsonEscaper.X(ErrorFormatter.r(error))).Append("\"}}");
+            F.Append("{\"error\":{\"message\":\"").Append(JsonEscaper.Escape(ErrorFormatter.r(error))).Append("\"}}");
             WW(context);
         }
 

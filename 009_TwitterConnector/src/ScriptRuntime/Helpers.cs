@@ -52,7 +52,7 @@ namespace Twitter.Connector
         }
 
         /// <summary>Text escaped for XML.</summary>
-        public static string o(string text)
+        public static string EscapeXml(string text)
         {
             if (text == null)
                 return "";
@@ -269,7 +269,7 @@ namespace Twitter.Connector
     /// <summary>Text escaped for a JSON string.</summary>
     internal static class JsonEscaper
     {
-        public static string X(string text)
+        public static string Escape(string text)
         {
             if (text == null)
                 return "";
@@ -282,7 +282,7 @@ namespace Twitter.Connector
     /// <summary>The numbered error of a script operation, its message formatted with its arguments.</summary>
     internal static class ExceptionFactory
     {
-        public static ConnectorException Y(string code, string format, object[] args)
+        public static ConnectorException Create(string code, string format, object[] args)
         {
             return new ConnectorException(code, string.Format(CultureInfo.InvariantCulture, format, args));
         }
@@ -293,7 +293,7 @@ namespace Twitter.Connector
     {
         public static string B(string title)
         {
-            return "<!DOCTYPE html>\n<html>\n<head>\n  <title>" + Helpers.o(title) + "</title>\n"
+            return "<!DOCTYPE html>\n<html>\n<head>\n  <title>" + Helpers.EscapeXml(title) + "</title>\n"
                 + "  <meta name=\"viewport\" content=\"width=device-width, initial-scale=1\">\n</head>\n<body>\n";
         }
 
@@ -302,24 +302,24 @@ namespace Twitter.Connector
         {
             StringBuilder field = new StringBuilder();
             field.Append("    <div data-role=\"fieldcontain\">\n");
-            field.Append("      <label for=\"").Append(id).Append("\">").Append(Helpers.o(name)).Append("</label>\n");
+            field.Append("      <label for=\"").Append(id).Append("\">").Append(Helpers.EscapeXml(name)).Append("</label>\n");
             if (values != null && values.Count() > 0)
             {
-                field.Append("      <select name=\"").Append(Helpers.o(name)).Append("\" id=\"").Append(id).Append("\">\n");
+                field.Append("      <select name=\"").Append(Helpers.EscapeXml(name)).Append("\" id=\"").Append(id).Append("\">\n");
                 for (int n = 0; n < values.Count(); n++)
                 {
                     string value = Convert.ToString(values.Get(n));
-                    field.Append("        <option value=\"").Append(Helpers.o(value)).Append('"')
+                    field.Append("        <option value=\"").Append(Helpers.EscapeXml(value)).Append('"')
                         .Append(value == defaultValue ? " selected=\"selected\"" : "").Append('>')
-                        .Append(Helpers.o(value)).Append("</option>\n");
+                        .Append(Helpers.EscapeXml(value)).Append("</option>\n");
                 }
                 field.Append("      </select>\n");
             }
             else
             {
                 string type = string.Equals(style, "password", StringComparison.OrdinalIgnoreCase) ? "password" : "text";
-                field.Append("      <input type=\"").Append(type).Append("\" name=\"").Append(Helpers.o(name)).Append("\" id=\"").Append(id)
-                    .Append("\" value=\"").Append(Helpers.o(defaultValue)).Append("\" placeholder=\"").Append(Helpers.o(description)).Append("\"/>\n");
+                field.Append("      <input type=\"").Append(type).Append("\" name=\"").Append(Helpers.EscapeXml(name)).Append("\" id=\"").Append(id)
+                    .Append("\" value=\"").Append(Helpers.EscapeXml(defaultValue)).Append("\" placeholder=\"").Append(Helpers.EscapeXml(description)).Append("\"/>\n");
             }
             field.Append("    </div>\n");
             return field.ToString();

@@ -77,7 +77,7 @@ namespace Twitter.Connector
         /// <summary>Writes one property "name": value, quoted unless it is a number or a boolean.</summary>
         protected internal void f(string name, string type, string value, TextBuilder text)
         {
-            text.Append("\"").Append(JsonEscaper.X(name)).Append("\": ");
+            text.Append("\"").Append(JsonEscaper.Escape(name)).Append("\": ");
             if (value == null)
             {
                 text.Append("null");
@@ -89,7 +89,7 @@ namespace Twitter.Connector
             if (bare && value.Length > 0)
                 text.Append(value.ToLower() == "true" || value.ToLower() == "false" ? value.ToLower() : value);
             else
-                text.Append("\"").Append(JsonEscaper.X(value)).Append("\"");
+                text.Append("\"").Append(JsonEscaper.Escape(value)).Append("\"");
         }
 
         protected internal void U(TextBuilder text)
