@@ -694,7 +694,7 @@ namespace Twitter.Connector
 			while (index < names.Count())
 			{
 				string name = (string)names.Get(index);
-				string value = (string)input.yQ(name, true).Get(0);
+				string value = (string)input.GetValues(name, true).Get(0);
 				bool skip = !name.StartsWith("@");
 				if (!skip)
 				{
@@ -737,7 +737,7 @@ namespace Twitter.Connector
 									skip = !name.Equals("@x-http-method");
 									if (!skip)
 									{
-										string method = meta.yO("", false);
+										string method = meta.GetAttribute("", false);
 										skip = method != null && !StringHelper2.EqualsIgnoreCase(method, "post") && !StringHelper2.EqualsIgnoreCase(method, "get");
 										if (!skip)
 										{
@@ -791,7 +791,7 @@ namespace Twitter.Connector
 																skip = !Helpers.IsNullOrEmpty(value);
 																if (!skip)
 																{
-																	values = input.yQ("callback", true);
+																	values = input.GetValues("callback", true);
 																	skip = values == null;
 																	if (!skip)
 																	{
@@ -801,7 +801,7 @@ namespace Twitter.Connector
 																skip = !Helpers.IsNullOrEmpty(value);
 																if (!skip)
 																{
-																	values = input.yQ("jsonp", true);
+																	values = input.GetValues("jsonp", true);
 																	skip = values == null;
 																	if (!skip)
 																	{

@@ -69,10 +69,10 @@ namespace Twitter.Connector
 				F.Append(base.R).Append("$metadata#").Append(StringHelper.StripBrackets(bmx)).Append("\",");
 				
 				string inlinecount = "";
-				string count = RequestInput.yO("odata:return_count", true);
+				string count = RequestInput.GetAttribute("odata:return_count", true);
 				if (this.ODataVersion < ODataFeedWriter.Version4)
 				{
-					String rtcount = RequestInput.yO("odata:inlinecount", true);
+					String rtcount = RequestInput.GetAttribute("odata:inlinecount", true);
 					if (StringHelper.EqualsOrdinal(rtcount, "allpages"))
 					{
 						inlinecount = "\"odata.count\":" + (count == null ? "0" : count) + ",";
@@ -80,7 +80,7 @@ namespace Twitter.Connector
 				}
 				else
 				{
-					if (StringHelper.ParseBoolean(RequestInput.yO("odata:count", true), false) || !StringHelper.IsNullOrEmpty(RequestInput.yO("odata:return_count", false)))
+					if (StringHelper.ParseBoolean(RequestInput.GetAttribute("odata:count", true), false) || !StringHelper.IsNullOrEmpty(RequestInput.GetAttribute("odata:return_count", false)))
 					{
 						inlinecount = "\"@odata.count\":" + (count == null ? "0" : count) + ",";
 					}
@@ -212,7 +212,7 @@ namespace Twitter.Connector
 						continue;
 					}
 					columns[m] = fullname;
-					values[m] = metadata.yO(fullname, true);
+					values[m] = metadata.GetAttribute(fullname, true);
 					types[m] = metadata.GetValue(tablename + "_" + StringHelper2.Substring(fullname, tablename.Length + 1) + "_type");
                 }
 
@@ -311,10 +311,10 @@ namespace Twitter.Connector
 				}
 
 				// get the key
-				srsrow = pRow.yQ(key, true); // user query table name
+				srsrow = pRow.GetValues(key, true); // user query table name
 				if (null == srsrow)
 				{
-					srsrow = pRow.yQ(tableName, true); // metadata table name
+					srsrow = pRow.GetValues(tableName, true); // metadata table name
 				}
 
 				if (this.ODataVersion < ODataFeedWriter.Version3 || foundOne)
@@ -402,10 +402,10 @@ namespace Twitter.Connector
 							F.Append(",\r\n\"__next\": \"").Append(nexturl).Append("\"");
 						}
 
-						string count = RequestInput.yO("odata:count", true);
+						string count = RequestInput.GetAttribute("odata:count", true);
 						if (Helpers.IsNullOrEmpty(count))
 						{
-							count = RequestInput.yO("odata:return_count", true);
+							count = RequestInput.GetAttribute("odata:return_count", true);
 						}
 
 						if (!Helpers.IsNullOrEmpty(count))
@@ -431,7 +431,7 @@ namespace Twitter.Connector
 
 		private string GetCallback()
 		{
-			string callback = RequestInput.yO("odata:callback", true);
+			string callback = RequestInput.GetAttribute("odata:callback", true);
 			if (Helpers.IsNullOrEmpty(callback))
 			{
 				return callback;

@@ -130,7 +130,7 @@ namespace Twitter.Connector
 				{
 					continue;
 				}
-				ItemList keyValues = input.yQ(key, true);
+				ItemList keyValues = input.GetValues(key, true);
 				for(int j = 0; j < keyValues.Count(); j++)
 				{
 					names.Add(key);
@@ -1083,20 +1083,20 @@ namespace Twitter.Connector
 			Item postData = context.EnsureItem("_postdata");
 			postData.f(true);
 			Item pathInfo = new Item("pathinfo_item");
-			bool hasPath = Helpers.aC(meta.yO("odata:path", false), pathInfo);
+			bool hasPath = Helpers.aC(meta.GetAttribute("odata:path", false), pathInfo);
 			if(hasPath)
 			{
 				Helpers.N("FormatAsEntry", context.Options);
 			}
 			bool isJson = false;
-			string post = meta.yO("odata:postdata", false);
+			string post = meta.GetAttribute("odata:postdata", false);
 			if(post == null)
 			{
-				post = meta.yO("atom:postdata", false);
+				post = meta.GetAttribute("atom:postdata", false);
 			}
 			if(post == null)
 			{
-				post = meta.yO("json:postdata", false);
+				post = meta.GetAttribute("json:postdata", false);
 				isJson = post != null;
 			}
 			if(post != null)
@@ -1121,20 +1121,20 @@ namespace Twitter.Connector
 				}
 				if(!attribute.bls && !attribute.t)
 				{
-					string value = postData.yO(Helpers.IsNullOrEmpty(argument.K) ? argument.f : argument.K, false);
+					string value = postData.GetAttribute(Helpers.IsNullOrEmpty(argument.K) ? argument.f : argument.K, false);
 					if(value == null)
 					{
-						value = postData.yO(attribute.u, false);
+						value = postData.GetAttribute(attribute.u, false);
 					}
 					if(value == null)
 					{
-						value = postData.yO(attribute.w, false);
+						value = postData.GetAttribute(attribute.w, false);
 					}
 					if(pathInfo.GetValue(attribute.u) != null)
 					{
 						meta.SetAttribute("odatapath:" + attribute.u, pathInfo.GetValue(attribute.u));
 					}
-					int count = input.yk(attribute.u, true);
+					int count = input.CountValues(attribute.u, true);
 					if(count > 1)
 					{
 						throw new ConnectorException(serviceName, "The data table " + GetOperationName() + " expects a single value for the attribute '" + argument.f + "'. More than one value was provided.");
@@ -1182,7 +1182,7 @@ namespace Twitter.Connector
 				}
 				else if(attribute.bls)
 				{
-					ItemList list = input.yQ(attribute.w, true);
+					ItemList list = input.GetValues(attribute.w, true);
 					if(list != null)
 					{
 						for(int j = 0; j < list.Count(); j++)
@@ -1225,22 +1225,22 @@ namespace Twitter.Connector
 					throw new ConnectorException(serviceName, "Info could not be processed. An invalid attribute name '" + argument.f + "' was used.");
 				}
 			}
-			if(keyNames.Count() == 1 && info.GetValue((string)keyNames.Get(0)) == null && pathInfo.yO("_defaultVALUE", false) != null)
+			if(keyNames.Count() == 1 && info.GetValue((string)keyNames.Get(0)) == null && pathInfo.GetAttribute("_defaultVALUE", false) != null)
 			{
-				meta.SetAttribute("odatapath:" + keyNames.Get(0), pathInfo.yO("_defaultVALUE", false));
+				meta.SetAttribute("odatapath:" + keyNames.Get(0), pathInfo.GetAttribute("_defaultVALUE", false));
 			}
 			ProcessInputs(context, info, input, null);
 			if(context.IsScope(8))
 			{
 				string nextKey = "rows@next";
-				string next = input.yO(nextKey, true);
-				if(next != null && info.yO(nextKey, false) == null)
+				string next = input.GetAttribute(nextKey, true);
+				if(next != null && info.GetAttribute(nextKey, false) == null)
 				{
 					info.SetAttribute(nextKey, next);
 				}
 				string iteratorKey = "iterator@key";
-				string iterator = input.yO(iteratorKey, true);
-				if(iterator != null && info.yO(iteratorKey, false) == null)
+				string iterator = input.GetAttribute(iteratorKey, true);
+				if(iterator != null && info.GetAttribute(iteratorKey, false) == null)
 				{
 					info.SetAttribute(iteratorKey, iterator);
 				}
@@ -1288,7 +1288,7 @@ namespace Twitter.Connector
 				{
 					bool found = false;
 					string value = null;
-					int count = input.yk(attribute.w, true);
+					int count = input.CountValues(attribute.w, true);
 					if(count == 1)
 					{
 						found = true;
@@ -1356,7 +1356,7 @@ namespace Twitter.Connector
 				}
 				else if(attribute.bls)
 				{
-					ItemList list = input.yQ(attribute.w, true);
+					ItemList list = input.GetValues(attribute.w, true);
 					if(argument.j && (list == null || list.Count() == 0))
 					{
 						throw ExceptionFactory.Create(serviceName, "The attribute {0} is required by {1}.", new object[] { argument.f, GetOperationName() });
@@ -1408,7 +1408,7 @@ namespace Twitter.Connector
 					for(int j = 0; j < matches.Count(); j++)
 					{
 						string name = (string)matches.Get(j);
-						ItemList list = input.yQ(name, true);
+						ItemList list = input.GetValues(name, true);
 						if(list != null)
 						{
 							for(int k = 0; k < list.Count(); k++)

@@ -53,13 +53,13 @@ namespace Twitter.Connector
         }
 
         /// <summary>The first value under name, or null.</summary>
-        public string yO(string name, bool anyCase)
+        public string GetAttribute(string name, bool anyCase)
         {
             return Find(name, 0);
         }
 
         /// <summary>The values under name, or null when there is none.</summary>
-        public ItemList yQ(string name, bool anyCase)
+        public ItemList GetValues(string name, bool anyCase)
         {
             ItemList values = new ItemList();
             foreach (ItemAttribute a in attributes)
@@ -69,7 +69,7 @@ namespace Twitter.Connector
         }
 
         /// <summary>The number of values under name.</summary>
-        public int yk(string name, bool anyCase)
+        public int CountValues(string name, bool anyCase)
         {
             return CountValues(name);
         }
