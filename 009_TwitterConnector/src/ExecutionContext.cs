@@ -53,7 +53,7 @@ namespace Twitter.Connector
 			this.GetItems().Add("_input", input);
 			Item meta = EnsureItem("_meta");
 			Item output = EnsureItem("_output");
-			output.Ly(input);
+			output.SetLinked(input);
 			this.GetItems().Add("_output", output);
 			PushInput(output);
 			PushOutput(output);
@@ -233,7 +233,7 @@ namespace Twitter.Connector
 					skip = parameters != null || output == null;
 					if (!skip)
 					{
-						output.ys((Item)rows.Get(0), true);
+						output.AddValues((Item)rows.Get(0), true);
 					}
 					int index = 1;
 					while (index < rows.Count())
@@ -534,7 +534,7 @@ namespace Twitter.Connector
 			skip = meta == null;
 			if (!skip)
 			{
-				clone.GetMeta().ys(meta, true);
+				clone.GetMeta().AddValues(meta, true);
 			}
 			keys = objects.GetCursor();
 			while (keys.MoveNext())
@@ -688,7 +688,7 @@ namespace Twitter.Connector
 		{
 			Item input = EnsureItem("_input");
 			Item meta = GetMeta();
-			ItemList names = input.M("*");
+			ItemList names = input.GetNames("*");
 			bool formatGiven = false;
 			int index = 0;
 			while (index < names.Count())
@@ -996,7 +996,7 @@ namespace Twitter.Connector
 																																							skip = declaration.j == null;
 																																							if (!skip)
 																																							{
-																																								input.et(declaration.j, declaration.f);
+																																								input.DeclareNamespace(declaration.j, declaration.f);
 																																							}
 																																						}
 																																						else
@@ -1009,7 +1009,7 @@ namespace Twitter.Connector
 																																								skip = declaration.j == null;
 																																								if (!skip)
 																																								{
-																																									input.et(declaration.j, declaration.f);
+																																									input.DeclareNamespace(declaration.j, declaration.f);
 																																								}
 																																							}
 																																							else

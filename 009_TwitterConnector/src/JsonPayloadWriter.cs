@@ -164,15 +164,15 @@ namespace Twitter.Connector
 			string reltype;
 			for (int r = 1; r <= pRow.CountValues("relationship:name"); r++)
 			{
-                relname = pRow.l("relationship:name", r);
+                relname = pRow.GetValueAt("relationship:name", r);
 				tablename = StringHelper.ToLower(relname);
-				reltable = pRow.l("relationship:table", r);
+				reltable = pRow.GetValueAt("relationship:table", r);
 
 				// find the metadata fields
-				reltype = pRow.l("relationship:type", r);
+				reltype = pRow.GetValueAt("relationship:type", r);
 				
 				// Find out what fields we should output for this type
-                ItemList mdfields = (ItemList)metadata.M(tablename + ":*");
+                ItemList mdfields = (ItemList)metadata.GetNames(tablename + ":*");
                 if (mdfields.Count() <= 0)
                 {
                     continue; // no need; nothing to do
@@ -222,10 +222,10 @@ namespace Twitter.Connector
 
                     if (this.ODataVersion < ODataFeedWriter.Version3)
                     {
-                        string key = pRow.l(tablename + "_key", (c + 1));
+                        string key = pRow.GetValueAt(tablename + "_key", (c + 1));
                         if (!StringHelper.IsNullOrEmpty(key))
                         {
-                            if (StringHelper.EqualsIgnoreCase(pRow.l(tablename + "_key_type", (c + 1)), "string"))
+                            if (StringHelper.EqualsIgnoreCase(pRow.GetValueAt(tablename + "_key_type", (c + 1)), "string"))
                             {
                                 key = "'" + key + "'";
                             }
@@ -296,7 +296,7 @@ namespace Twitter.Connector
 			
 			bool foundOne = false;
 			ItemList srsrow = null;
-			Cursor i = (bnc) ? pRow.yZ(null, false).GetCursor() : bna.GetCursor();
+			Cursor i = (bnc) ? pRow.GetNames(null, false).GetCursor() : bna.GetCursor();
 			while (i.MoveNext())
 			{
 				string key = (string)i.GetCurrent();

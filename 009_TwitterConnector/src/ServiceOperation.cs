@@ -122,7 +122,7 @@ namespace Twitter.Connector
 			string url = Helpers.i() + "?" + format;
 			string postString = "";
 			bool first = true;
-			ItemList keys = input.M("*");
+			ItemList keys = input.GetNames("*");
 			for(int i = 0; i < keys.Count(); i++)
 			{
 				string key = (string)keys.Get(i);
@@ -418,7 +418,7 @@ namespace Twitter.Connector
 				meta.SetAttribute("info:restrictuser", RestrictUser);
 				meta.SetAttribute("info:restrictrole", RestrictRole);
 				Item output = context.GetOutputItem();
-				output.et("info", "http://www.connector.example/ns/v2/info");
+				output.DeclareNamespace("info", "http://www.connector.example/ns/v2/info");
 				if(Format == ModeFull)
 				{
 					output.SetAttribute("info:type", "summary");
@@ -447,7 +447,7 @@ namespace Twitter.Connector
 				{
 					for(int i = 0; i < Attributes.Count(); i++)
 					{
-						output.Le("*");
+						output.RemoveMatching("*");
 						OperationArgument argument = (OperationArgument)Attributes.Get(i);
 						if(!Helpers.aj(argument.f, NameFilter))
 						{
@@ -490,7 +490,7 @@ namespace Twitter.Connector
 				{
 					for(int i = 0; i < Inputs.Count(); i++)
 					{
-						output.Le("*");
+						output.RemoveMatching("*");
 						OperationArgument argument = (OperationArgument)Inputs.Get(i);
 						if(!Helpers.aj(argument.f, NameFilter) || dataNames.Contains(argument.f))
 						{
@@ -527,7 +527,7 @@ namespace Twitter.Connector
 					{
 						for(int i = 0; i < NamespacePrefixes.Count(); i++)
 						{
-							output.Le("*");
+							output.RemoveMatching("*");
 							string prefix = (string)NamespacePrefixes.Get(i);
 							string uri = (string)NamespaceUris.Get(i);
 							output.SetAttribute("info:prefix", prefix);
@@ -540,7 +540,7 @@ namespace Twitter.Connector
 					{
 						for(int i = 0; i < Outputs.Count(); i++)
 						{
-							output.Le("*");
+							output.RemoveMatching("*");
 							OperationArgument argument = (OperationArgument)Outputs.Get(i);
 							if(!Helpers.aj(argument.f, NameFilter))
 							{
@@ -1081,7 +1081,7 @@ namespace Twitter.Connector
 		{
 			Item meta = context.GetMeta();
 			Item postData = context.EnsureItem("_postdata");
-			postData.f(true);
+			postData.SetMarked(true);
 			Item pathInfo = new Item("pathinfo_item");
 			bool hasPath = Helpers.aC(meta.GetAttribute("odata:path", false), pathInfo);
 			if(hasPath)
@@ -1400,7 +1400,7 @@ namespace Twitter.Connector
 				}
 				else
 				{
-					ItemList matches = input.yZ(argument.f, true);
+					ItemList matches = input.GetNames(argument.f, true);
 					if(argument.j && matches.Count() == 0)
 					{
 						throw ExceptionFactory.Create(serviceName, "At least one attribute matching {0} is required to call the operation {1}.", new object[] { argument.f, GetOperationName() });
@@ -1486,10 +1486,10 @@ namespace Twitter.Connector
 			{
 				string prefix = (string)NamespacePrefixes.Get(i);
 				string uri = (string)NamespaceUris.Get(i);
-				output.et(prefix, uri);
+				output.DeclareNamespace(prefix, uri);
 				if(i == 0)
 				{
-					output.C(prefix);
+					output.SetPrefix(prefix);
 					DefaultPrefix = prefix;
 				}
 			}

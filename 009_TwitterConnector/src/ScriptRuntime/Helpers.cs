@@ -80,7 +80,7 @@ namespace Twitter.Connector
         /// <summary>Marks the post data item as read.</summary>
         public static void hp(Item postData)
         {
-            postData.f(true);
+            postData.SetMarked(true);
         }
 
         /// <summary>Adds the options of a comma-separated list.</summary>

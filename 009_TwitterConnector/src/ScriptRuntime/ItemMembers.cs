@@ -41,13 +41,13 @@ namespace Twitter.Connector
         }
 
         /// <summary>Declares a namespace prefix (xmlns:prefix).</summary>
-        public void et(string prefix, string uri)
+        public void DeclareNamespace(string prefix, string uri)
         {
             SetAttribute("xmlns:" + prefix, uri);
         }
 
         /// <summary>The prefix names without one take.</summary>
-        public void C(string prefix)
+        public void SetPrefix(string prefix)
         {
             this.prefix = prefix ?? "";
         }
@@ -75,13 +75,13 @@ namespace Twitter.Connector
         }
 
         /// <summary>The n-th value (from 1) under name, or "".</summary>
-        public string l(string name, int n)
+        public string GetValueAt(string name, int n)
         {
             return Find(name, n - 1) ?? "";
         }
 
         /// <summary>The names that fit the pattern (a trailing * takes any end), each once.</summary>
-        public ItemList M(string pattern)
+        public ItemList GetNames(string pattern)
         {
             ItemList names = new ItemList();
             List<string> seen = new List<string>();
@@ -96,19 +96,19 @@ namespace Twitter.Connector
         }
 
         /// <summary>All names, each once (a pattern of null takes all).</summary>
-        public ItemList yZ(string pattern, bool anyCase)
+        public ItemList GetNames(string pattern, bool anyCase)
         {
-            return M(pattern ?? "*");
+            return GetNames(pattern ?? "*");
         }
 
         /// <summary>Removes the values whose names fit the pattern.</summary>
-        public void Le(string pattern)
+        public void RemoveMatching(string pattern)
         {
             attributes.RemoveAll(a => Helpers.aj(a.Name, pattern));
         }
 
         /// <summary>Takes every value of another item; replace drops the values of the same names first.</summary>
-        public void ys(Item other, bool replace)
+        public void AddValues(Item other, bool replace)
         {
             if (replace)
                 SetAttributes(other.GetAttributes());
@@ -116,12 +116,12 @@ namespace Twitter.Connector
                 attributes.AddRange(other.GetAttributes());
         }
 
-        public void Ly(Item from)
+        public void SetLinked(Item from)
         {
             linked = from;
         }
 
-        public void f(bool mark)
+        public void SetMarked(bool mark)
         {
             marked = mark;
         }
