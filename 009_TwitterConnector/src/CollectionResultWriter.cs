@@ -22,13 +22,13 @@ namespace Twitter.Connector
                 for (int o = 0; o < bmw.bqx.Count(); o++)
                 {
                     OperationArgument MT = (OperationArgument)bmw.bqx.Get(o);
-                    string param = MT.f;
-                    string paramValue = MT.K;
+                    string param = MT.Name;
+                    string paramValue = MT.Alias;
                     if (StringHelper.IsNullOrEmpty(paramValue))
                     {
-                        paramValue = MT.f;
+                        paramValue = MT.Name;
                     }
-                    string paramType = MT.A;
+                    string paramType = MT.Type;
 
                     bna.Add(param.ToLower(), new ODataFeedWriter.FeedColumn(paramValue, paramType));
                 }

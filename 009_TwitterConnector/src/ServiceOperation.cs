@@ -62,7 +62,7 @@ namespace Twitter.Connector
 				for(int i = 0; i < Inputs.Count(); i++)
 				{
 					OperationArgument argument = (OperationArgument)Inputs.Get(i);
-					if(argument.j)
+					if(argument.Required)
 					{
 						hasRequired = true;
 						required += FormatArgument(argument);
@@ -147,26 +147,26 @@ namespace Twitter.Connector
 			for(int i = 0; i < Inputs.Count(); i++)
 			{
 				OperationArgument argument = (OperationArgument)Inputs.Get(i);
-				KnownAttribute attribute = Helpers.hV(argument.f);
+				KnownAttribute attribute = Helpers.hV(argument.Name);
 				if(attribute == null || attribute.bls || attribute.t)
 				{
 					continue;
 				}
-				if(!argument.j && argument.J == null)
+				if(!argument.Required && argument.Default == null)
 				{
 					continue;
 				}
-				if(names.Contains(argument.f))
+				if(names.Contains(argument.Name))
 				{
 					continue;
 				}
-				names.Add(argument.f);
-				values.Add((argument.J == null) ? "" : argument.J);
+				names.Add(argument.Name);
+				values.Add((argument.Default == null) ? "" : argument.Default);
 				if(!first)
 				{
 					postString += "&amp;";
 				}
-				string encodedName = Helpers.EscapeXml(argument.f);
+				string encodedName = Helpers.EscapeXml(argument.Name);
 				postString = postString + encodedName + "=[&quot;" + encodedName + "&quot;,&quot;" + encodedName + "&quot;]";
 				first = false;
 			}
@@ -275,13 +275,13 @@ namespace Twitter.Connector
 			for(int i = 0; i < Inputs.Count(); i++)
 			{
 				OperationArgument argument = (OperationArgument)Inputs.Get(i);
-				KnownAttribute attribute = Helpers.hV(argument.f);
+				KnownAttribute attribute = Helpers.hV(argument.Name);
 				if(attribute == null || attribute.bls || attribute.t)
 				{
 					continue;
 				}
-				string field = HtmlBuilder.i(argument.f, "id" + i, argument.V, argument.J, argument.L, argument.B);
-				if(argument.j)
+				string field = HtmlBuilder.i(argument.Name, "id" + i, argument.Style, argument.Default, argument.Description, argument.Values);
+				if(argument.Required)
 				{
 					required.Append(field);
 				}
@@ -449,38 +449,38 @@ namespace Twitter.Connector
 					{
 						output.RemoveMatching("*");
 						OperationArgument argument = (OperationArgument)Attributes.Get(i);
-						if(!Helpers.aj(argument.f, NameFilter))
+						if(!Helpers.aj(argument.Name, NameFilter))
 						{
 							continue;
 						}
 						output.SetAttribute("info:type", "data");
-						output.SetAttribute("info:name", argument.f);
-						dataNames.Add(argument.f);
-						output.SetAttribute("info:datatype", argument.A);
-						output.SetAttribute("info:description", argument.L);
-						output.SetAttribute("info:required", argument.j ? "true" : "false");
-						output.SetAttribute("info:iskey", argument.ble.ToString());
-						output.SetAttribute("info:isreadonly", argument.blf.ToString());
-						output.SetAttribute("info:normalized", argument.blg.ToString());
-						output.SetAttribute("info:isnullable", argument.blh.ToString());
-						output.SetAttribute("info:properties", argument.G);
-						output.SetAttribute("info:columnsize", argument.O);
-						output.SetAttribute("info:precision", argument.N);
-						output.SetAttribute("info:other", argument.q);
-						output.SetAttribute("info:alias", argument.K);
-						output.SetAttribute("info:scale", argument.S);
-						output.SetAttribute("info:references", argument.y);
-						output.SetAttribute("info:relationships", argument.p);
-						if(argument.B != null && argument.B.Count() > 0)
+						output.SetAttribute("info:name", argument.Name);
+						dataNames.Add(argument.Name);
+						output.SetAttribute("info:datatype", argument.Type);
+						output.SetAttribute("info:description", argument.Description);
+						output.SetAttribute("info:required", argument.Required ? "true" : "false");
+						output.SetAttribute("info:iskey", argument.IsKey.ToString());
+						output.SetAttribute("info:isreadonly", argument.ReadOnly.ToString());
+						output.SetAttribute("info:normalized", argument.Normalized.ToString());
+						output.SetAttribute("info:isnullable", argument.IsNullable.ToString());
+						output.SetAttribute("info:properties", argument.Property);
+						output.SetAttribute("info:columnsize", argument.ColumnSize);
+						output.SetAttribute("info:precision", argument.Precision);
+						output.SetAttribute("info:other", argument.Other);
+						output.SetAttribute("info:alias", argument.Alias);
+						output.SetAttribute("info:scale", argument.Scale);
+						output.SetAttribute("info:references", argument.Reference);
+						output.SetAttribute("info:relationships", argument.Relationships);
+						if(argument.Values != null && argument.Values.Count() > 0)
 						{
-							output.SetAttribute("info:value", argument.B);
+							output.SetAttribute("info:value", argument.Values);
 						}
-						output.SetAttribute("info:default", argument.J);
-						Cursor cursor = argument.u.GetCursor();
+						output.SetAttribute("info:default", argument.Default);
+						Cursor cursor = argument.OtherAttributes.GetCursor();
 						while(cursor.MoveNext())
 						{
 							string key = (string)cursor.GetCurrent();
-							string value = (string)argument.u.Get(key);
+							string value = (string)argument.OtherAttributes.Get(key);
 							output.SetAttribute("other:" + key, value);
 						}
 						context.InvokeCallback(output);
@@ -492,30 +492,30 @@ namespace Twitter.Connector
 					{
 						output.RemoveMatching("*");
 						OperationArgument argument = (OperationArgument)Inputs.Get(i);
-						if(!Helpers.aj(argument.f, NameFilter) || dataNames.Contains(argument.f))
+						if(!Helpers.aj(argument.Name, NameFilter) || dataNames.Contains(argument.Name))
 						{
 							continue;
 						}
 						output.SetAttribute("info:type", "input");
-						output.SetAttribute("info:name", argument.f);
-						output.SetAttribute("info:datatype", argument.A);
-						output.SetAttribute("info:description", argument.L);
-						output.SetAttribute("info:required", argument.j ? "true" : "false");
-						output.SetAttribute("info:group", argument.H ?? "");
-						output.SetAttribute("info:source", argument.t);
-						output.SetAttribute("info:style", argument.V);
-						output.SetAttribute("info:other", argument.q);
-						output.SetAttribute("info:alias", argument.K);
-						if(argument.B != null && argument.B.Count() > 0)
+						output.SetAttribute("info:name", argument.Name);
+						output.SetAttribute("info:datatype", argument.Type);
+						output.SetAttribute("info:description", argument.Description);
+						output.SetAttribute("info:required", argument.Required ? "true" : "false");
+						output.SetAttribute("info:group", argument.Group ?? "");
+						output.SetAttribute("info:source", argument.Source);
+						output.SetAttribute("info:style", argument.Style);
+						output.SetAttribute("info:other", argument.Other);
+						output.SetAttribute("info:alias", argument.Alias);
+						if(argument.Values != null && argument.Values.Count() > 0)
 						{
-							output.SetAttribute("info:value", argument.B);
+							output.SetAttribute("info:value", argument.Values);
 						}
-						output.SetAttribute("info:default", argument.J);
-						Cursor cursor = argument.u.GetCursor();
+						output.SetAttribute("info:default", argument.Default);
+						Cursor cursor = argument.OtherAttributes.GetCursor();
 						while(cursor.MoveNext())
 						{
 							string key = (string)cursor.GetCurrent();
-							string value = (string)argument.u.Get(key);
+							string value = (string)argument.OtherAttributes.Get(key);
 							output.SetAttribute("other:" + key, value);
 						}
 						context.InvokeCallback(output);
@@ -542,12 +542,12 @@ namespace Twitter.Connector
 						{
 							output.RemoveMatching("*");
 							OperationArgument argument = (OperationArgument)Outputs.Get(i);
-							if(!Helpers.aj(argument.f, NameFilter))
+							if(!Helpers.aj(argument.Name, NameFilter))
 							{
 								continue;
 							}
 							string prefix = "";
-							string localName = argument.f;
+							string localName = argument.Name;
 							int colon = localName.IndexOf(':');
 							if(colon != -1)
 							{
@@ -560,12 +560,12 @@ namespace Twitter.Connector
 							}
 							output.SetAttribute("info:type", "output");
 							output.SetAttribute("info:name", ((prefix.Length == 0) ? "" : (prefix + ":")) + localName);
-							output.SetAttribute("info:datatype", argument.A);
-							output.SetAttribute("info:description", argument.L);
-							output.SetAttribute("info:columnsize", argument.O);
-							output.SetAttribute("info:precision", argument.N);
-							output.SetAttribute("info:other", argument.q);
-							output.SetAttribute("info:alias", argument.K);
+							output.SetAttribute("info:datatype", argument.Type);
+							output.SetAttribute("info:description", argument.Description);
+							output.SetAttribute("info:columnsize", argument.ColumnSize);
+							output.SetAttribute("info:precision", argument.Precision);
+							output.SetAttribute("info:other", argument.Other);
+							output.SetAttribute("info:alias", argument.Alias);
 							if(!Helpers.IsNullOrEmpty(prefix))
 							{
 								int index = 0;
@@ -582,11 +582,11 @@ namespace Twitter.Connector
 									output.SetAttribute("info:ns", "http://www.connector.example/ns/v2/anonymous/");
 								}
 							}
-							Cursor cursor = argument.u.GetCursor();
+							Cursor cursor = argument.OtherAttributes.GetCursor();
 							while(cursor.MoveNext())
 							{
 								string key = (string)cursor.GetCurrent();
-								string value = (string)argument.u.Get(key);
+								string value = (string)argument.OtherAttributes.Get(key);
 								output.SetAttribute("other:" + key, value);
 							}
 							context.InvokeCallback(output);
@@ -625,21 +625,21 @@ namespace Twitter.Connector
 				string dataType = "string";
 				string required = "false";
 				string enumValues = "";
-				if(argument.j)
+				if(argument.Required)
 				{
 					required = "true";
 				}
-				if(argument.B != null && argument.B.Count() > 0)
+				if(argument.Values != null && argument.Values.Count() > 0)
 				{
-					for(int j = 0; j < argument.B.Count(); j++)
+					for(int j = 0; j < argument.Values.Count(); j++)
 					{
-						enumValues = enumValues + "\n\t\t\t<EnumValue value=\"" + argument.B.Get(j) + "\"/>";
+						enumValues = enumValues + "\n\t\t\t<EnumValue value=\"" + argument.Values.Get(j) + "\"/>";
 					}
 					dataType = "enum";
 				}
-				xml = xml + "\n\t\t<UserPref name=\"" + argument.f + "\" display_name=\"" + argument.L + "\"";
+				xml = xml + "\n\t\t<UserPref name=\"" + argument.Name + "\" display_name=\"" + argument.Description + "\"";
 				xml = xml + " datatype=\"" + dataType + "\"";
-				xml = xml + " default_value=\"" + argument.J + "\"";
+				xml = xml + " default_value=\"" + argument.Default + "\"";
 				xml = xml + " required=\"" + required;
 				if(enumValues.Length > 0)
 				{
@@ -746,77 +746,77 @@ namespace Twitter.Connector
 					string space = node.B().ToLower();
 					if(space.Equals("other"))
 					{
-						argument.u.Add(key, value);
+						argument.OtherAttributes.Add(key, value);
 					}
 					else if(key.StartsWith("desc"))
 					{
-						argument.L = value;
+						argument.Description = value;
 					}
 					else if(key.StartsWith("nam"))
 					{
-						argument.f = value;
+						argument.Name = value;
 					}
 					else if(key.StartsWith("req"))
 					{
-						argument.j = value.ToLower().Equals("true");
+						argument.Required = value.ToLower().Equals("true");
 					}
 					else if(key.StartsWith("def"))
 					{
-						argument.J = value;
+						argument.Default = value;
 					}
 					else if(key.StartsWith("type"))
 					{
-						argument.A = value;
+						argument.Type = value;
 					}
 					else if(key.StartsWith("value"))
 					{
-						argument.B = Helpers.ap(value, ",");
-						for(int j = 0; j < argument.B.Count(); j++)
+						argument.Values = Helpers.ap(value, ",");
+						for(int j = 0; j < argument.Values.Count(); j++)
 						{
-							string allowed = (string)argument.B.Get(j);
-							argument.B.Set(allowed.Trim(), j);
+							string allowed = (string)argument.Values.Get(j);
+							argument.Values.Set(allowed.Trim(), j);
 						}
 					}
 					else if(key.StartsWith("style"))
 					{
-						argument.V = value;
+						argument.Style = value;
 					}
 					else if(key.Equals("source") || key.Equals("src"))
 					{
-						argument.t = value;
-						KnownAttribute attribute = Helpers.hV(argument.t);
+						argument.Source = value;
+						KnownAttribute attribute = Helpers.hV(argument.Source);
 						if(attribute == null || attribute.bls || attribute.t)
 						{
-							argument.t = null;
+							argument.Source = null;
 						}
 						else
 						{
-							argument.t = attribute.u;
+							argument.Source = attribute.u;
 						}
 					}
 					else if(key.Equals("group"))
 					{
-						argument.H = value;
+						argument.Group = value;
 					}
 					else if(key.StartsWith("key"))
 					{
-						argument.ble = value.ToLower().Equals("true");
+						argument.IsKey = value.ToLower().Equals("true");
 					}
 					else if(key.StartsWith("prop"))
 					{
-						argument.G = value;
+						argument.Property = value;
 					}
 					else if(key.StartsWith("other"))
 					{
-						argument.q = value;
+						argument.Other = value;
 					}
 					else if(key.StartsWith("alias"))
 					{
-						argument.K = value;
+						argument.Alias = value;
 					}
 					else if(key.StartsWith("validate"))
 					{
-						argument.U = value.ToLower().Equals("true") ? 1 : 0;
+						argument.Validate = value.ToLower().Equals("true") ? 1 : 0;
 					}
 				}
 				Inputs.Add(argument);
@@ -833,97 +833,97 @@ namespace Twitter.Connector
 					string value = node.C();
 					if(space.Equals("other"))
 					{
-						argument.u.Add(key, value);
+						argument.OtherAttributes.Add(key, value);
 					}
 					else if(key.StartsWith("desc"))
 					{
-						argument.L = value;
+						argument.Description = value;
 					}
 					else if(key.StartsWith("nam"))
 					{
-						argument.f = value;
+						argument.Name = value;
 					}
 					else if(key.StartsWith("style"))
 					{
-						argument.V = value;
+						argument.Style = value;
 					}
 					else if(key.StartsWith("req"))
 					{
-						argument.j = value.ToLower().Equals("true");
+						argument.Required = value.ToLower().Equals("true");
 					}
 					else if(key.StartsWith("def"))
 					{
-						argument.J = value;
+						argument.Default = value;
 					}
 					else if(key.StartsWith("type"))
 					{
-						argument.A = value;
+						argument.Type = value;
 					}
 					else if(key.StartsWith("value"))
 					{
-						argument.B = Helpers.ap(value, ",");
-						for(int j = 0; j < argument.B.Count(); j++)
+						argument.Values = Helpers.ap(value, ",");
+						for(int j = 0; j < argument.Values.Count(); j++)
 						{
-							string allowed = (string)argument.B.Get(j);
-							argument.B.Set(allowed.Trim(), j);
+							string allowed = (string)argument.Values.Get(j);
+							argument.Values.Set(allowed.Trim(), j);
 						}
 					}
 					else if(key.StartsWith("key"))
 					{
-						argument.ble = value.ToLower().Equals("true");
+						argument.IsKey = value.ToLower().Equals("true");
 						if(!nullableSet)
 						{
-							argument.blh = !argument.ble;
+							argument.IsNullable = !argument.IsKey;
 						}
 					}
 					else if(key.StartsWith("readonly"))
 					{
-						argument.blf = value.ToLower().Equals("true");
+						argument.ReadOnly = value.ToLower().Equals("true");
 					}
 					else if(key.StartsWith("normalized"))
 					{
-						argument.blg = value.ToLower().Equals("true");
+						argument.Normalized = value.ToLower().Equals("true");
 					}
 					else if(key.StartsWith("isnullable"))
 					{
-						argument.blh = value.ToLower().Equals("true");
+						argument.IsNullable = value.ToLower().Equals("true");
 						nullableSet = true;
 					}
 					else if(key.StartsWith("prop"))
 					{
-						argument.G = value;
+						argument.Property = value;
 					}
 					else if(StringHelper2.EqualsIgnoreCase(key, "columnsize"))
 					{
-						argument.O = value;
+						argument.ColumnSize = value;
 					}
 					else if(StringHelper2.EqualsIgnoreCase(key, "precision"))
 					{
-						argument.N = value;
+						argument.Precision = value;
 					}
 					else if(StringHelper2.EqualsIgnoreCase(key, "decimaldigits") || StringHelper2.EqualsIgnoreCase(key, "numericscale") || StringHelper2.EqualsIgnoreCase(key, "scale"))
 					{
-						argument.S = value;
+						argument.Scale = value;
 					}
 					else if(key.StartsWith("other"))
 					{
-						argument.q = value;
+						argument.Other = value;
 					}
 					else if(key.StartsWith("alias"))
 					{
-						argument.K = value;
+						argument.Alias = value;
 					}
 					else if(key.StartsWith("reference"))
 					{
-						argument.y = value;
+						argument.Reference = value;
 					}
 					else if(key.StartsWith("validate"))
 					{
-						argument.U = value.ToLower().Equals("true") ? 1 : 0;
+						argument.Validate = value.ToLower().Equals("true") ? 1 : 0;
 					}
 					else if(key.StartsWith("relationships"))
 					{
-						argument.p = value;
+						argument.Relationships = value;
 					}
 				}
 				Attributes.Add(argument);
@@ -963,39 +963,39 @@ namespace Twitter.Connector
 					string value = node.C();
 					if(space.Equals("other"))
 					{
-						argument.u.Add(key, value);
+						argument.OtherAttributes.Add(key, value);
 					}
 					else if(key.StartsWith("desc"))
 					{
-						argument.L = value;
+						argument.Description = value;
 					}
 					else if(key.Equals("name"))
 					{
-						argument.f = value;
+						argument.Name = value;
 					}
 					else if(key.StartsWith("type"))
 					{
-						argument.A = value;
+						argument.Type = value;
 					}
 					else if(key.Equals("group"))
 					{
-						argument.H = value;
+						argument.Group = value;
 					}
 					else if(StringHelper2.EqualsIgnoreCase(key, "columnsize"))
 					{
-						argument.O = value;
+						argument.ColumnSize = value;
 					}
 					else if(StringHelper2.EqualsIgnoreCase(key, "precision"))
 					{
-						argument.N = value;
+						argument.Precision = value;
 					}
 					else if(key.StartsWith("other"))
 					{
-						argument.q = value;
+						argument.Other = value;
 					}
 					else if(key.StartsWith("alias"))
 					{
-						argument.K = value;
+						argument.Alias = value;
 					}
 				}
 				Outputs.Add(argument);
@@ -1040,23 +1040,23 @@ namespace Twitter.Connector
 
 		private string FormatArgument(OperationArgument argument)
 		{
-			string text = " " + FormatLabel(argument.f) + argument.L + "\n";
-			if(argument.B != null && argument.B.Count() > 0)
+			string text = " " + FormatLabel(argument.Name) + argument.Description + "\n";
+			if(argument.Values != null && argument.Values.Count() > 0)
 			{
 				text = text + " " + FormatLabel("") + " Allowed Values : ";
-				for(int i = 0; i < argument.B.Count(); i++)
+				for(int i = 0; i < argument.Values.Count(); i++)
 				{
 					if(i != 0)
 					{
 						text += ", ";
 					}
-					text += (string)argument.B.Get(i);
+					text += (string)argument.Values.Get(i);
 				}
 				text += "\n";
 			}
-			if(argument.J != null)
+			if(argument.Default != null)
 			{
-				text = text + " " + FormatLabel("") + " Default : " + argument.J + "\n";
+				text = text + " " + FormatLabel("") + " Default : " + argument.Default + "\n";
 			}
 			return text;
 		}
@@ -1110,18 +1110,18 @@ namespace Twitter.Connector
 			for(int i = 0; i < Attributes.Count(); i++)
 			{
 				OperationArgument argument = (OperationArgument)Attributes.Get(i);
-				KnownAttribute attribute = Helpers.hV(argument.f.Replace(" ", ""));
+				KnownAttribute attribute = Helpers.hV(argument.Name.Replace(" ", ""));
 				if(attribute == null)
 				{
-					throw new ConnectorException(serviceName, "Info could not be processed. An invalid attribute name '" + argument.f + "' was used.");
+					throw new ConnectorException(serviceName, "Info could not be processed. An invalid attribute name '" + argument.Name + "' was used.");
 				}
-				if(argument.ble)
+				if(argument.IsKey)
 				{
 					keyNames.Add(attribute.u);
 				}
 				if(!attribute.bls && !attribute.t)
 				{
-					string value = postData.GetAttribute(Helpers.IsNullOrEmpty(argument.K) ? argument.f : argument.K, false);
+					string value = postData.GetAttribute(Helpers.IsNullOrEmpty(argument.Alias) ? argument.Name : argument.Alias, false);
 					if(value == null)
 					{
 						value = postData.GetAttribute(attribute.u, false);
@@ -1137,7 +1137,7 @@ namespace Twitter.Connector
 					int count = input.CountValues(attribute.u, true);
 					if(count > 1)
 					{
-						throw new ConnectorException(serviceName, "The data table " + GetOperationName() + " expects a single value for the attribute '" + argument.f + "'. More than one value was provided.");
+						throw new ConnectorException(serviceName, "The data table " + GetOperationName() + " expects a single value for the attribute '" + argument.Name + "'. More than one value was provided.");
 					}
 					if(value == null)
 					{
@@ -1149,32 +1149,32 @@ namespace Twitter.Connector
 					}
 					if(value != null)
 					{
-						if(argument.B != null && argument.B.Count() > 0)
+						if(argument.Values != null && argument.Values.Count() > 0)
 						{
 							string allowed = "";
 							int index = 0;
-							for(; index < argument.B.Count(); index++)
+							for(; index < argument.Values.Count(); index++)
 							{
 								if(index != 0)
 								{
 									allowed += ", ";
 								}
-								allowed += (string)argument.B.Get(index);
-								if(value.Equals((string)argument.B.Get(index)))
+								allowed += (string)argument.Values.Get(index);
+								if(value.Equals((string)argument.Values.Get(index)))
 								{
 									break;
 								}
 							}
-							if(index == argument.B.Count())
+							if(index == argument.Values.Count())
 							{
-								throw new ConnectorException(serviceName, "The data table " + GetOperationName() + " expects one of the following as a value for the attribute '" + argument.f + "'. The eligible values are: " + allowed);
+								throw new ConnectorException(serviceName, "The data table " + GetOperationName() + " expects one of the following as a value for the attribute '" + argument.Name + "'. The eligible values are: " + allowed);
 							}
 						}
-						if(IsValidationEnabled(Validate) || IsValidationEnabled(argument.U))
+						if(IsValidationEnabled(Validate) || IsValidationEnabled(argument.Validate))
 						{
 							if(!IsSafeValue(value))
 							{
-								throw ExceptionFactory.Create(serviceName, "Invalid input for attribute {0} to operation {1}.", new object[] { argument.f, GetOperationName() });
+								throw ExceptionFactory.Create(serviceName, "Invalid input for attribute {0} to operation {1}.", new object[] { argument.Name, GetOperationName() });
 							}
 						}
 					}
@@ -1188,32 +1188,32 @@ namespace Twitter.Connector
 						for(int j = 0; j < list.Count(); j++)
 						{
 							string value = (string)list.Get(j);
-							if(argument.B != null && argument.B.Count() > 0)
+							if(argument.Values != null && argument.Values.Count() > 0)
 							{
 								string allowed = "";
 								int index = 0;
-								for(; index < argument.B.Count(); index++)
+								for(; index < argument.Values.Count(); index++)
 								{
 									if(index != 0)
 									{
 										allowed += ", ";
 									}
-									allowed += (string)argument.B.Get(index);
-									if(value.Equals((string)argument.B.Get(index)))
+									allowed += (string)argument.Values.Get(index);
+									if(value.Equals((string)argument.Values.Get(index)))
 									{
 										break;
 									}
 								}
-								if(index == argument.B.Count())
+								if(index == argument.Values.Count())
 								{
-									throw new ConnectorException(serviceName, "The operation " + GetOperationName() + " expects one of the following as a value for the attribute '" + argument.f + "'. The eligible values are: " + allowed);
+									throw new ConnectorException(serviceName, "The operation " + GetOperationName() + " expects one of the following as a value for the attribute '" + argument.Name + "'. The eligible values are: " + allowed);
 								}
 							}
-							if(IsValidationEnabled(Validate) || IsValidationEnabled(argument.U))
+							if(IsValidationEnabled(Validate) || IsValidationEnabled(argument.Validate))
 							{
 								if(!IsSafeValue(value))
 								{
-									throw ExceptionFactory.Create(serviceName, "Invalid input for attribute {0} to operation {1}.", new object[] { argument.f, GetOperationName() });
+									throw ExceptionFactory.Create(serviceName, "Invalid input for attribute {0} to operation {1}.", new object[] { argument.Name, GetOperationName() });
 								}
 							}
 						}
@@ -1222,7 +1222,7 @@ namespace Twitter.Connector
 				}
 				else
 				{
-					throw new ConnectorException(serviceName, "Info could not be processed. An invalid attribute name '" + argument.f + "' was used.");
+					throw new ConnectorException(serviceName, "Info could not be processed. An invalid attribute name '" + argument.Name + "' was used.");
 				}
 			}
 			if(keyNames.Count() == 1 && info.GetValue((string)keyNames.Get(0)) == null && pathInfo.GetAttribute("_defaultVALUE", false) != null)
@@ -1278,11 +1278,11 @@ namespace Twitter.Connector
 			for(int i = 0; i < Inputs.Count(); i++)
 			{
 				OperationArgument argument = (OperationArgument)Inputs.Get(i);
-				string attributeName = argument.f.Replace(" ", "");
+				string attributeName = argument.Name.Replace(" ", "");
 				KnownAttribute attribute = Helpers.hV(attributeName);
 				if(attribute == null)
 				{
-					throw ExceptionFactory.Create(serviceName, "The inputs could not be processed. An invalid attribute name '{0}' was used.", new object[] { argument.f });
+					throw ExceptionFactory.Create(serviceName, "The inputs could not be processed. An invalid attribute name '{0}' was used.", new object[] { argument.Name });
 				}
 				if(!attribute.bls && !attribute.t)
 				{
@@ -1293,46 +1293,46 @@ namespace Twitter.Connector
 					{
 						found = true;
 						value = input.GetValue(attribute.w);
-						if(argument.B != null && argument.B.Count() > 0)
+						if(argument.Values != null && argument.Values.Count() > 0)
 						{
 							string allowed = "";
 							int index = 0;
-							for(; index < argument.B.Count(); index++)
+							for(; index < argument.Values.Count(); index++)
 							{
 								if(index != 0)
 								{
 									allowed += ", ";
 								}
-								allowed += (string)argument.B.Get(index);
-								if(value.Equals((string)argument.B.Get(index)))
+								allowed += (string)argument.Values.Get(index);
+								if(value.Equals((string)argument.Values.Get(index)))
 								{
 									break;
 								}
 							}
-							if(index == argument.B.Count())
+							if(index == argument.Values.Count())
 							{
-								throw ExceptionFactory.Create(serviceName, "The operation {0} expects one of the following as a value for the attribute {1}'. The eligible values are: {2}.", new object[] { GetOperationName(), argument.f, allowed });
+								throw ExceptionFactory.Create(serviceName, "The operation {0} expects one of the following as a value for the attribute {1}'. The eligible values are: {2}.", new object[] { GetOperationName(), argument.Name, allowed });
 							}
 						}
-						if(IsValidationEnabled(Validate) || IsValidationEnabled(argument.U))
+						if(IsValidationEnabled(Validate) || IsValidationEnabled(argument.Validate))
 						{
 							if(!IsSafeValue(value))
 							{
-								throw ExceptionFactory.Create(serviceName, "Invalid input for attribute {0} to operation {1}.", new object[] { argument.f, GetOperationName() });
+								throw ExceptionFactory.Create(serviceName, "Invalid input for attribute {0} to operation {1}.", new object[] { argument.Name, GetOperationName() });
 							}
 						}
 					}
 					else if(count > 1)
 					{
-						throw ExceptionFactory.Create(serviceName, "The operation {0} expects a single value for the attribute {1}. More than one value was provided.", new object[] { GetOperationName(), argument.f });
+						throw ExceptionFactory.Create(serviceName, "The operation {0} expects a single value for the attribute {1}. More than one value was provided.", new object[] { GetOperationName(), argument.Name });
 					}
-					if(!found && !Helpers.IsNullOrEmpty(argument.t))
+					if(!found && !Helpers.IsNullOrEmpty(argument.Source))
 					{
 						string resolved = null;
 						if(resolverSource != null)
 						{
 							ValueResolver resolver = new ValueResolver(resolverSource);
-							resolved = resolver.Y(argument.t);
+							resolved = resolver.Y(argument.Source);
 						}
 						if(resolved != null)
 						{
@@ -1340,14 +1340,14 @@ namespace Twitter.Connector
 							found = true;
 						}
 					}
-					if(!found && argument.J != null)
+					if(!found && argument.Default != null)
 					{
-						value = argument.J;
+						value = argument.Default;
 						found = true;
 					}
-					if(argument.j && !found)
+					if(argument.Required && !found)
 					{
-						throw ExceptionFactory.Create(serviceName, "The attribute {0} is required by {1}.", new object[] { argument.f, GetOperationName() });
+						throw ExceptionFactory.Create(serviceName, "The attribute {0} is required by {1}.", new object[] { argument.Name, GetOperationName() });
 					}
 					if(found)
 					{
@@ -1357,41 +1357,41 @@ namespace Twitter.Connector
 				else if(attribute.bls)
 				{
 					ItemList list = input.GetValues(attribute.w, true);
-					if(argument.j && (list == null || list.Count() == 0))
+					if(argument.Required && (list == null || list.Count() == 0))
 					{
-						throw ExceptionFactory.Create(serviceName, "The attribute {0} is required by {1}.", new object[] { argument.f, GetOperationName() });
+						throw ExceptionFactory.Create(serviceName, "The attribute {0} is required by {1}.", new object[] { argument.Name, GetOperationName() });
 					}
 					if(list != null)
 					{
 						for(int j = 0; j < list.Count(); j++)
 						{
 							string value = (string)list.Get(j);
-							if(argument.B != null && argument.B.Count() > 0)
+							if(argument.Values != null && argument.Values.Count() > 0)
 							{
 								string allowed = "";
 								int index = 0;
-								for(; index < argument.B.Count(); index++)
+								for(; index < argument.Values.Count(); index++)
 								{
 									if(index != 0)
 									{
 										allowed += ", ";
 									}
-									allowed += (string)argument.B.Get(index);
-									if(value.Equals((string)argument.B.Get(index)))
+									allowed += (string)argument.Values.Get(index);
+									if(value.Equals((string)argument.Values.Get(index)))
 									{
 										break;
 									}
 								}
-								if(index == argument.B.Count())
+								if(index == argument.Values.Count())
 								{
-									throw ExceptionFactory.Create(serviceName, "The operation {0} expects one of the following as a value for the attribute {1}. The eligible values are: {2}.", new object[] { GetOperationName(), argument.f, allowed });
+									throw ExceptionFactory.Create(serviceName, "The operation {0} expects one of the following as a value for the attribute {1}. The eligible values are: {2}.", new object[] { GetOperationName(), argument.Name, allowed });
 								}
 							}
-							if(IsValidationEnabled(Validate) || IsValidationEnabled(argument.U))
+							if(IsValidationEnabled(Validate) || IsValidationEnabled(argument.Validate))
 							{
 								if(!IsSafeValue(value))
 								{
-									throw ExceptionFactory.Create(serviceName, "Invalid input for attribute {0} to operation {1}.", new object[] { argument.f, GetOperationName() });
+									throw ExceptionFactory.Create(serviceName, "Invalid input for attribute {0} to operation {1}.", new object[] { argument.Name, GetOperationName() });
 								}
 							}
 						}
@@ -1400,10 +1400,10 @@ namespace Twitter.Connector
 				}
 				else
 				{
-					ItemList matches = input.GetNames(argument.f, true);
-					if(argument.j && matches.Count() == 0)
+					ItemList matches = input.GetNames(argument.Name, true);
+					if(argument.Required && matches.Count() == 0)
 					{
-						throw ExceptionFactory.Create(serviceName, "At least one attribute matching {0} is required to call the operation {1}.", new object[] { argument.f, GetOperationName() });
+						throw ExceptionFactory.Create(serviceName, "At least one attribute matching {0} is required to call the operation {1}.", new object[] { argument.Name, GetOperationName() });
 					}
 					for(int j = 0; j < matches.Count(); j++)
 					{
@@ -1414,24 +1414,24 @@ namespace Twitter.Connector
 							for(int k = 0; k < list.Count(); k++)
 							{
 								string value = (string)list.Get(k);
-								if(argument.B != null && argument.B.Count() > 0)
+								if(argument.Values != null && argument.Values.Count() > 0)
 								{
 									string allowed = "";
 									int index = 0;
-									for(; index < argument.B.Count(); index++)
+									for(; index < argument.Values.Count(); index++)
 									{
-										allowed = allowed + (string)argument.B.Get(index) + "\n";
-										if(value.Equals((string)argument.B.Get(index)))
+										allowed = allowed + (string)argument.Values.Get(index) + "\n";
+										if(value.Equals((string)argument.Values.Get(index)))
 										{
 											break;
 										}
 									}
-									if(index == argument.B.Count())
+									if(index == argument.Values.Count())
 									{
-										throw ExceptionFactory.Create(serviceName, "The operation {0} expects one of the following as a value for the attribute {1}. The eligible values are: {2}.", new object[] { GetOperationName(), argument.f, allowed });
+										throw ExceptionFactory.Create(serviceName, "The operation {0} expects one of the following as a value for the attribute {1}. The eligible values are: {2}.", new object[] { GetOperationName(), argument.Name, allowed });
 									}
 								}
-								if(IsValidationEnabled(Validate) || IsValidationEnabled(argument.U))
+								if(IsValidationEnabled(Validate) || IsValidationEnabled(argument.Validate))
 								{
 									if(!IsSafeValue(value))
 									{
@@ -1530,26 +1530,26 @@ namespace Twitter.Connector
 				for(int i = 0; i < Inputs.Count(); i++)
 				{
 					OperationArgument argument = (OperationArgument)Inputs.Get(i);
-					names.Add(argument.f);
-					descriptions.Add(argument.L);
-					if(argument.J == null)
+					names.Add(argument.Name);
+					descriptions.Add(argument.Description);
+					if(argument.Default == null)
 					{
 						defaults.Add("");
 						nullDefaults.Add("true");
 					}
 					else
 					{
-						defaults.Add(argument.J);
+						defaults.Add(argument.Default);
 						nullDefaults.Add("false");
 					}
-					sources.Add(argument.t);
-					styles.Add(argument.V);
-					groups.Add(argument.H);
-					types.Add(argument.A);
-					others.Add(argument.q);
-					aliases.Add(argument.K);
-					keys.Add(argument.ble ? "true" : "false");
-					required.Add(argument.j.ToString());
+					sources.Add(argument.Source);
+					styles.Add(argument.Style);
+					groups.Add(argument.Group);
+					types.Add(argument.Type);
+					others.Add(argument.Other);
+					aliases.Add(argument.Alias);
+					keys.Add(argument.IsKey ? "true" : "false");
+					required.Add(argument.Required.ToString());
 				}
 				target.SetAttribute("info:input@name", names);
 				target.SetAttribute("info:input@description", descriptions);
@@ -1571,11 +1571,11 @@ namespace Twitter.Connector
 				for(int i = 0; i < Outputs.Count(); i++)
 				{
 					OperationArgument argument = (OperationArgument)Outputs.Get(i);
-					outputNames.Add(argument.f);
-					outputDescriptions.Add(argument.L);
-					outputTypes.Add(argument.A);
-					outputOthers.Add(argument.q);
-					outputAliases.Add(argument.K);
+					outputNames.Add(argument.Name);
+					outputDescriptions.Add(argument.Description);
+					outputTypes.Add(argument.Type);
+					outputOthers.Add(argument.Other);
+					outputAliases.Add(argument.Alias);
 				}
 				target.SetAttribute("info:output", outputNames);
 				target.SetAttribute("info:output@description", outputDescriptions);
@@ -1596,14 +1596,14 @@ namespace Twitter.Connector
 				for(int i = 0; i < Attributes.Count(); i++)
 				{
 					OperationArgument argument = (OperationArgument)Attributes.Get(i);
-					names.Add(argument.f);
-					descriptions.Add(argument.L);
-					styles.Add(argument.V);
-					types.Add(argument.A);
-					others.Add(argument.q);
-					aliases.Add(argument.K);
-					keys.Add(argument.ble ? "true" : "false");
-					readOnly.Add(argument.blf ? "true" : "false");
+					names.Add(argument.Name);
+					descriptions.Add(argument.Description);
+					styles.Add(argument.Style);
+					types.Add(argument.Type);
+					others.Add(argument.Other);
+					aliases.Add(argument.Alias);
+					keys.Add(argument.IsKey ? "true" : "false");
+					readOnly.Add(argument.ReadOnly ? "true" : "false");
 				}
 				target.SetAttribute("info:attr@name", names);
 				target.SetAttribute("info:attr@description", descriptions);
@@ -1634,73 +1634,73 @@ namespace Twitter.Connector
 				for(int i = 0; i < Inputs.Count(); i++)
 				{
 					OperationArgument argument = (OperationArgument)Inputs.Get(i);
-					xml = xml + "<input name=\"" + argument.f + "\" ";
-					xml = xml + "description=\"" + Helpers.EscapeXml(argument.L) + "\" ";
-					if(!Helpers.IsNullOrEmpty(argument.J))
+					xml = xml + "<input name=\"" + argument.Name + "\" ";
+					xml = xml + "description=\"" + Helpers.EscapeXml(argument.Description) + "\" ";
+					if(!Helpers.IsNullOrEmpty(argument.Default))
 					{
-						xml = xml + "default=\"" + Helpers.EscapeXml(argument.J) + "\" ";
+						xml = xml + "default=\"" + Helpers.EscapeXml(argument.Default) + "\" ";
 					}
-					if(!Helpers.IsNullOrEmpty(argument.t))
+					if(!Helpers.IsNullOrEmpty(argument.Source))
 					{
-						xml = xml + "source=\"" + argument.t + "\" ";
+						xml = xml + "source=\"" + argument.Source + "\" ";
 					}
-					if(!Helpers.IsNullOrEmpty(argument.V))
+					if(!Helpers.IsNullOrEmpty(argument.Style))
 					{
-						xml = xml + "style=\"" + argument.V + "\" ";
+						xml = xml + "style=\"" + argument.Style + "\" ";
 					}
-					if(!Helpers.IsNullOrEmpty(argument.H))
+					if(!Helpers.IsNullOrEmpty(argument.Group))
 					{
-						xml = xml + "group=\"" + argument.H + "\" ";
+						xml = xml + "group=\"" + argument.Group + "\" ";
 					}
-					if(!Helpers.IsNullOrEmpty(argument.A))
+					if(!Helpers.IsNullOrEmpty(argument.Type))
 					{
-						xml = xml + "xs:type=\"" + argument.A + "\" ";
+						xml = xml + "xs:type=\"" + argument.Type + "\" ";
 					}
-					if(!Helpers.IsNullOrEmpty(argument.q))
+					if(!Helpers.IsNullOrEmpty(argument.Other))
 					{
-						xml = xml + "other=\"" + argument.q + "\" ";
+						xml = xml + "other=\"" + argument.Other + "\" ";
 					}
-					if(!Helpers.IsNullOrEmpty(argument.K))
+					if(!Helpers.IsNullOrEmpty(argument.Alias))
 					{
-						xml = xml + "alias=\"" + argument.K + "\" ";
+						xml = xml + "alias=\"" + argument.Alias + "\" ";
 					}
-					if(argument.ble)
+					if(argument.IsKey)
 					{
 						xml += "key=\"true\" ";
 					}
-					if(argument.B != null && argument.B.Count() > 0)
+					if(argument.Values != null && argument.Values.Count() > 0)
 					{
 						xml += "values=\"";
-						for(int j = 0; j < argument.B.Count(); j++)
+						for(int j = 0; j < argument.Values.Count(); j++)
 						{
 							if(j != 0)
 							{
 								xml += ",";
 							}
-							xml += (string)argument.B.Get(j);
+							xml += (string)argument.Values.Get(j);
 						}
 						xml += "\" ";
 					}
-					xml = xml + "required=\"" + argument.j + "\" ";
+					xml = xml + "required=\"" + argument.Required + "\" ";
 					xml += "/>\n";
 				}
 				for(int i = 0; i < Outputs.Count(); i++)
 				{
 					OperationArgument argument = (OperationArgument)Outputs.Get(i);
-					xml = xml + "<output name=\"" + argument.f + "\" ";
-					if(!Helpers.IsNullOrEmpty(argument.A))
+					xml = xml + "<output name=\"" + argument.Name + "\" ";
+					if(!Helpers.IsNullOrEmpty(argument.Type))
 					{
-						xml = xml + "xs:type=\"" + argument.A + "\" ";
+						xml = xml + "xs:type=\"" + argument.Type + "\" ";
 					}
-					if(!Helpers.IsNullOrEmpty(argument.q))
+					if(!Helpers.IsNullOrEmpty(argument.Other))
 					{
-						xml = xml + "other=\"" + argument.q + "\" ";
+						xml = xml + "other=\"" + argument.Other + "\" ";
 					}
-					if(!Helpers.IsNullOrEmpty(argument.K))
+					if(!Helpers.IsNullOrEmpty(argument.Alias))
 					{
-						xml = xml + "alias=\"" + argument.K + "\" ";
+						xml = xml + "alias=\"" + argument.Alias + "\" ";
 					}
-					xml = xml + "description=\"" + argument.L + "\"/>\n";
+					xml = xml + "description=\"" + argument.Description + "\"/>\n";
 				}
 			}
 			else
@@ -1708,46 +1708,46 @@ namespace Twitter.Connector
 				for(int i = 0; i < Attributes.Count(); i++)
 				{
 					OperationArgument argument = (OperationArgument)Attributes.Get(i);
-					xml = xml + "<attr name=\"" + Helpers.EscapeXml(argument.f) + "\" ";
-					xml = xml + "description=\"" + Helpers.EscapeXml(argument.L) + "\" ";
-					if(!Helpers.IsNullOrEmpty(argument.V))
+					xml = xml + "<attr name=\"" + Helpers.EscapeXml(argument.Name) + "\" ";
+					xml = xml + "description=\"" + Helpers.EscapeXml(argument.Description) + "\" ";
+					if(!Helpers.IsNullOrEmpty(argument.Style))
 					{
-						xml = xml + "style=\"" + argument.V + "\" ";
+						xml = xml + "style=\"" + argument.Style + "\" ";
 					}
-					if(!Helpers.IsNullOrEmpty(argument.A))
+					if(!Helpers.IsNullOrEmpty(argument.Type))
 					{
-						xml = xml + "xs:type=\"" + argument.A + "\" ";
+						xml = xml + "xs:type=\"" + argument.Type + "\" ";
 					}
-					if(!Helpers.IsNullOrEmpty(argument.O))
+					if(!Helpers.IsNullOrEmpty(argument.ColumnSize))
 					{
-						xml = xml + "columnsize=\"" + argument.O + "\" ";
+						xml = xml + "columnsize=\"" + argument.ColumnSize + "\" ";
 					}
-					if(!Helpers.IsNullOrEmpty(argument.N))
+					if(!Helpers.IsNullOrEmpty(argument.Precision))
 					{
-						xml = xml + "precision=\"" + argument.N + "\" ";
+						xml = xml + "precision=\"" + argument.Precision + "\" ";
 					}
-					if(!Helpers.IsNullOrEmpty(argument.q))
+					if(!Helpers.IsNullOrEmpty(argument.Other))
 					{
-						xml = xml + "other=\"" + argument.q + "\" ";
+						xml = xml + "other=\"" + argument.Other + "\" ";
 					}
-					if(!Helpers.IsNullOrEmpty(argument.K))
+					if(!Helpers.IsNullOrEmpty(argument.Alias))
 					{
-						xml = xml + "alias=\"" + argument.K + "\" ";
+						xml = xml + "alias=\"" + argument.Alias + "\" ";
 					}
-					if(argument.ble)
+					if(argument.IsKey)
 					{
 						xml += "key=\"true\" ";
 					}
-					if(argument.B != null && argument.B.Count() > 0)
+					if(argument.Values != null && argument.Values.Count() > 0)
 					{
 						xml += "values=\"";
-						for(int j = 0; j < argument.B.Count(); j++)
+						for(int j = 0; j < argument.Values.Count(); j++)
 						{
 							if(j != 0)
 							{
 								xml += ",";
 							}
-							xml += Helpers.EscapeXml((string)argument.B.Get(j));
+							xml += Helpers.EscapeXml((string)argument.Values.Get(j));
 						}
 						xml += "\" ";
 					}
@@ -1781,21 +1781,21 @@ namespace Twitter.Connector
 					json += ",";
 				}
 				OperationArgument argument = (OperationArgument)Attributes.Get(i);
-				json = json + "{\"name\":\"" + JsonEscaper.Escape(argument.f) + "\"";
-				json = json + ",\"description\":\"" + JsonEscaper.Escape(argument.L) + "\"";
-				json = json + ",\"alias\":\"" + JsonEscaper.Escape(argument.K) + "\"";
-				json = json + ",\"key\":" + (argument.ble ? "true" : "false");
-				json = json + ",\"type\":\"" + JsonEscaper.Escape(argument.A) + "\"";
-				if(argument.B != null && argument.B.Count() > 0)
+				json = json + "{\"name\":\"" + JsonEscaper.Escape(argument.Name) + "\"";
+				json = json + ",\"description\":\"" + JsonEscaper.Escape(argument.Description) + "\"";
+				json = json + ",\"alias\":\"" + JsonEscaper.Escape(argument.Alias) + "\"";
+				json = json + ",\"key\":" + (argument.IsKey ? "true" : "false");
+				json = json + ",\"type\":\"" + JsonEscaper.Escape(argument.Type) + "\"";
+				if(argument.Values != null && argument.Values.Count() > 0)
 				{
 					json += ",\"values\": [";
-					for(int j = 0; j < argument.B.Count(); j++)
+					for(int j = 0; j < argument.Values.Count(); j++)
 					{
 						if(j != 0)
 						{
 							json += ",";
 						}
-						json = json + "\"" + JsonEscaper.Escape((string)argument.B.Get(j)) + "\"";
+						json = json + "\"" + JsonEscaper.Escape((string)argument.Values.Get(j)) + "\"";
 					}
 					json += "]";
 				}
@@ -1810,24 +1810,24 @@ namespace Twitter.Connector
 					json += ",";
 				}
 				OperationArgument argument = (OperationArgument)Inputs.Get(i);
-				json = json + "{\"name\":\"" + JsonEscaper.Escape(argument.f) + "\"";
-				json = json + ",\"description\":\"" + JsonEscaper.Escape(argument.L) + "\"";
-				json = json + ",\"default\":\"" + JsonEscaper.Escape(argument.J) + "\"";
-				json = json + ",\"source\":\"" + JsonEscaper.Escape(argument.t) + "\"";
-				json = json + ",\"alias\":\"" + JsonEscaper.Escape(argument.K) + "\"";
-				json = json + ",\"key\":" + (argument.ble ? "true" : "false");
-				json = json + ",\"required\":\"" + (argument.j ? "true" : "false") + "\"";
-				json = json + ",\"type\":\"" + JsonEscaper.Escape(argument.A) + "\"";
-				if(argument.B != null && argument.B.Count() > 0)
+				json = json + "{\"name\":\"" + JsonEscaper.Escape(argument.Name) + "\"";
+				json = json + ",\"description\":\"" + JsonEscaper.Escape(argument.Description) + "\"";
+				json = json + ",\"default\":\"" + JsonEscaper.Escape(argument.Default) + "\"";
+				json = json + ",\"source\":\"" + JsonEscaper.Escape(argument.Source) + "\"";
+				json = json + ",\"alias\":\"" + JsonEscaper.Escape(argument.Alias) + "\"";
+				json = json + ",\"key\":" + (argument.IsKey ? "true" : "false");
+				json = json + ",\"required\":\"" + (argument.Required ? "true" : "false") + "\"";
+				json = json + ",\"type\":\"" + JsonEscaper.Escape(argument.Type) + "\"";
+				if(argument.Values != null && argument.Values.Count() > 0)
 				{
 					json += ",\"values\": [";
-					for(int j = 0; j < argument.B.Count(); j++)
+					for(int j = 0; j < argument.Values.Count(); j++)
 					{
 						if(j != 0)
 						{
 							json += ",";
 						}
-						json = json + "\"" + JsonEscaper.Escape((string)argument.B.Get(j)) + "\"";
+						json = json + "\"" + JsonEscaper.Escape((string)argument.Values.Get(j)) + "\"";
 					}
 					json += "]";
 				}
@@ -1842,10 +1842,10 @@ namespace Twitter.Connector
 					json += ",";
 				}
 				OperationArgument argument = (OperationArgument)Outputs.Get(i);
-				json = json + "{\"name\":\"" + JsonEscaper.Escape(argument.f) + "\"";
-				json = json + ",\"description\":\"" + JsonEscaper.Escape(argument.L) + "\"";
-				json = json + ",\"alias\":\"" + JsonEscaper.Escape(argument.K) + "\"";
-				json = json + ",\"type\":\"" + JsonEscaper.Escape(argument.A) + "\"";
+				json = json + "{\"name\":\"" + JsonEscaper.Escape(argument.Name) + "\"";
+				json = json + ",\"description\":\"" + JsonEscaper.Escape(argument.Description) + "\"";
+				json = json + ",\"alias\":\"" + JsonEscaper.Escape(argument.Alias) + "\"";
+				json = json + ",\"type\":\"" + JsonEscaper.Escape(argument.Type) + "\"";
 				json += "}";
 			}
 			json += "]";
@@ -1918,162 +1918,162 @@ namespace Twitter.Connector
 			for(int i = 0; i < Inputs.Count(); i++)
 			{
 				OperationArgument argument = (OperationArgument)Inputs.Get(i);
-				xml = xml + "<input name=\"" + argument.f + "\" ";
-				xml = xml + "description=\"" + Helpers.EscapeXml(argument.L) + "\" ";
-				if(argument.J != null)
+				xml = xml + "<input name=\"" + argument.Name + "\" ";
+				xml = xml + "description=\"" + Helpers.EscapeXml(argument.Description) + "\" ";
+				if(argument.Default != null)
 				{
-					xml = xml + "default=\"" + Helpers.EscapeXml(argument.J) + "\" ";
+					xml = xml + "default=\"" + Helpers.EscapeXml(argument.Default) + "\" ";
 				}
-				if(!Helpers.IsNullOrEmpty(argument.t))
+				if(!Helpers.IsNullOrEmpty(argument.Source))
 				{
-					xml = xml + "source=\"" + argument.t + "\" ";
+					xml = xml + "source=\"" + argument.Source + "\" ";
 				}
-				if(!Helpers.IsNullOrEmpty(argument.V))
+				if(!Helpers.IsNullOrEmpty(argument.Style))
 				{
-					xml = xml + "style=\"" + argument.V + "\" ";
+					xml = xml + "style=\"" + argument.Style + "\" ";
 				}
-				if(!Helpers.IsNullOrEmpty(argument.H))
+				if(!Helpers.IsNullOrEmpty(argument.Group))
 				{
-					xml = xml + "group=\"" + argument.H + "\" ";
+					xml = xml + "group=\"" + argument.Group + "\" ";
 				}
-				if(!Helpers.IsNullOrEmpty(argument.A))
+				if(!Helpers.IsNullOrEmpty(argument.Type))
 				{
-					xml = xml + "xs:type=\"" + argument.A + "\" ";
+					xml = xml + "xs:type=\"" + argument.Type + "\" ";
 				}
-				if(!Helpers.IsNullOrEmpty(argument.q))
+				if(!Helpers.IsNullOrEmpty(argument.Other))
 				{
-					xml = xml + "other=\"" + argument.q + "\" ";
+					xml = xml + "other=\"" + argument.Other + "\" ";
 				}
-				if(!Helpers.IsNullOrEmpty(argument.K))
+				if(!Helpers.IsNullOrEmpty(argument.Alias))
 				{
-					xml = xml + "alias=\"" + argument.K + "\" ";
+					xml = xml + "alias=\"" + argument.Alias + "\" ";
 				}
-				if(!Helpers.IsNullOrEmpty(argument.G))
+				if(!Helpers.IsNullOrEmpty(argument.Property))
 				{
-					xml = xml + "properties=\"" + argument.G + "\" ";
+					xml = xml + "properties=\"" + argument.Property + "\" ";
 				}
-				if(argument.ble)
+				if(argument.IsKey)
 				{
 					xml += "key=\"true\" ";
 				}
-				if(argument.U != -1)
+				if(argument.Validate != -1)
 				{
-					xml = xml + "validate=\"" + ((argument.U == 1) ? "true" : "false") + "\" ";
+					xml = xml + "validate=\"" + ((argument.Validate == 1) ? "true" : "false") + "\" ";
 				}
-				if(argument.B != null && argument.B.Count() > 0)
+				if(argument.Values != null && argument.Values.Count() > 0)
 				{
 					xml += "values=\"";
-					for(int j = 0; j < argument.B.Count(); j++)
+					for(int j = 0; j < argument.Values.Count(); j++)
 					{
 						if(j != 0)
 						{
 							xml += ",";
 						}
-						xml += (string)argument.B.Get(j);
+						xml += (string)argument.Values.Get(j);
 					}
 					xml += "\" ";
 				}
-				xml = xml + "required=\"" + (argument.j ? "True" : "False") + "\" ";
+				xml = xml + "required=\"" + (argument.Required ? "True" : "False") + "\" ";
 				xml += "/>\n";
 			}
 			for(int i = 0; i < Attributes.Count(); i++)
 			{
 				OperationArgument argument = (OperationArgument)Attributes.Get(i);
-				xml = xml + "<attr name=\"" + Helpers.EscapeXml(argument.f) + "\" ";
-				xml = xml + "description=\"" + Helpers.EscapeXml(argument.L) + "\" ";
-				if(!Helpers.IsNullOrEmpty(argument.V))
+				xml = xml + "<attr name=\"" + Helpers.EscapeXml(argument.Name) + "\" ";
+				xml = xml + "description=\"" + Helpers.EscapeXml(argument.Description) + "\" ";
+				if(!Helpers.IsNullOrEmpty(argument.Style))
 				{
-					xml = xml + "style=\"" + argument.V + "\" ";
+					xml = xml + "style=\"" + argument.Style + "\" ";
 				}
-				if(!Helpers.IsNullOrEmpty(argument.A))
+				if(!Helpers.IsNullOrEmpty(argument.Type))
 				{
-					xml = xml + "xs:type=\"" + argument.A + "\" ";
+					xml = xml + "xs:type=\"" + argument.Type + "\" ";
 				}
-				if(!Helpers.IsNullOrEmpty(argument.q))
+				if(!Helpers.IsNullOrEmpty(argument.Other))
 				{
-					xml = xml + "other=\"" + argument.q + "\" ";
+					xml = xml + "other=\"" + argument.Other + "\" ";
 				}
-				if(!Helpers.IsNullOrEmpty(argument.K))
+				if(!Helpers.IsNullOrEmpty(argument.Alias))
 				{
-					xml = xml + "alias=\"" + argument.K + "\" ";
+					xml = xml + "alias=\"" + argument.Alias + "\" ";
 				}
-				if(!Helpers.IsNullOrEmpty(argument.G))
+				if(!Helpers.IsNullOrEmpty(argument.Property))
 				{
-					xml = xml + "properties=\"" + argument.G + "\" ";
+					xml = xml + "properties=\"" + argument.Property + "\" ";
 				}
-				if(!Helpers.IsNullOrEmpty(argument.O))
+				if(!Helpers.IsNullOrEmpty(argument.ColumnSize))
 				{
-					xml = xml + "columnsize=\"" + argument.O + "\" ";
+					xml = xml + "columnsize=\"" + argument.ColumnSize + "\" ";
 				}
-				if(!Helpers.IsNullOrEmpty(argument.S))
+				if(!Helpers.IsNullOrEmpty(argument.Scale))
 				{
-					xml = xml + "scale=\"" + argument.S + "\" ";
+					xml = xml + "scale=\"" + argument.Scale + "\" ";
 				}
-				if(!Helpers.IsNullOrEmpty(argument.N))
+				if(!Helpers.IsNullOrEmpty(argument.Precision))
 				{
-					xml = xml + "precision=\"" + argument.N + "\" ";
+					xml = xml + "precision=\"" + argument.Precision + "\" ";
 				}
-				if(!Helpers.IsNullOrEmpty(argument.y))
+				if(!Helpers.IsNullOrEmpty(argument.Reference))
 				{
-					xml = xml + "reference=\"" + argument.y + "\" ";
+					xml = xml + "reference=\"" + argument.Reference + "\" ";
 				}
-				if(!Helpers.IsNullOrEmpty(argument.J))
+				if(!Helpers.IsNullOrEmpty(argument.Default))
 				{
-					xml = xml + "default=\"" + Helpers.EscapeXml(argument.J) + "\" ";
+					xml = xml + "default=\"" + Helpers.EscapeXml(argument.Default) + "\" ";
 				}
-				if(argument.ble)
+				if(argument.IsKey)
 				{
 					xml += "key=\"true\" ";
 				}
-				if(argument.blf)
+				if(argument.ReadOnly)
 				{
 					xml += "readonly=\"true\" ";
 				}
-				if(argument.B != null && argument.B.Count() > 0)
+				if(argument.Values != null && argument.Values.Count() > 0)
 				{
 					xml += "values=\"";
-					for(int j = 0; j < argument.B.Count(); j++)
+					for(int j = 0; j < argument.Values.Count(); j++)
 					{
 						if(j != 0)
 						{
 							xml += ",";
 						}
-						xml += Helpers.EscapeXml((string)argument.B.Get(j));
+						xml += Helpers.EscapeXml((string)argument.Values.Get(j));
 					}
 					xml += "\" ";
 				}
-				xml = xml + "required=\"" + (argument.j ? "True" : "False") + "\" ";
+				xml = xml + "required=\"" + (argument.Required ? "True" : "False") + "\" ";
 				xml += "/>\n";
 			}
 			for(int i = 0; i < Outputs.Count(); i++)
 			{
 				OperationArgument argument = (OperationArgument)Outputs.Get(i);
-				xml = xml + "<output name=\"" + argument.f + "\" ";
-				if(!Helpers.IsNullOrEmpty(argument.A))
+				xml = xml + "<output name=\"" + argument.Name + "\" ";
+				if(!Helpers.IsNullOrEmpty(argument.Type))
 				{
-					xml = xml + "xs:type=\"" + argument.A + "\" ";
+					xml = xml + "xs:type=\"" + argument.Type + "\" ";
 				}
-				if(!Helpers.IsNullOrEmpty(argument.H))
+				if(!Helpers.IsNullOrEmpty(argument.Group))
 				{
-					xml = xml + "group=\"" + argument.H + "\" ";
+					xml = xml + "group=\"" + argument.Group + "\" ";
 				}
-				if(!Helpers.IsNullOrEmpty(argument.O))
+				if(!Helpers.IsNullOrEmpty(argument.ColumnSize))
 				{
-					xml = xml + "columnsize=\"" + argument.O + "\" ";
+					xml = xml + "columnsize=\"" + argument.ColumnSize + "\" ";
 				}
-				if(!Helpers.IsNullOrEmpty(argument.N))
+				if(!Helpers.IsNullOrEmpty(argument.Precision))
 				{
-					xml = xml + "precision=\"" + argument.N + "\" ";
+					xml = xml + "precision=\"" + argument.Precision + "\" ";
 				}
-				if(!Helpers.IsNullOrEmpty(argument.q))
+				if(!Helpers.IsNullOrEmpty(argument.Other))
 				{
-					xml = xml + "other=\"" + argument.q + "\" ";
+					xml = xml + "other=\"" + argument.Other + "\" ";
 				}
-				if(!Helpers.IsNullOrEmpty(argument.K))
+				if(!Helpers.IsNullOrEmpty(argument.Alias))
 				{
-					xml = xml + "alias=\"" + argument.K + "\" ";
+					xml = xml + "alias=\"" + argument.Alias + "\" ";
 				}
-				xml = xml + "description=\"" + argument.L + "\"/>\n";
+				xml = xml + "description=\"" + argument.Description + "\"/>\n";
 			}
 			xml = xml + "</" + DirectiveDescriptor.o(serviceName, "info") + ">";
 			return xml;

@@ -236,29 +236,29 @@ namespace Twitter.Connector
     /// </summary>
     internal sealed class OperationArgument
     {
-        internal string f;
-        internal string K;
-        internal string A;
-        internal string L;
-        internal ItemList B;
-        internal string J;
-        internal bool j;
-        internal string t;
-        internal string V;
-        internal string H;
-        internal string q;
-        internal string O;
-        internal string N;
-        internal string S;
-        internal string G;
-        internal string y;
-        internal string p;
-        internal bool ble;
-        internal bool blf;
-        internal bool blg;
-        internal bool blh;
-        internal int U = -1;
-        internal ItemBag u = new ItemBag();
+        internal string Name;
+        internal string Alias;
+        internal string Type;
+        internal string Description;
+        internal ItemList Values;
+        internal string Default;
+        internal bool Required;
+        internal string Source;
+        internal string Style;
+        internal string Group;
+        internal string Other;
+        internal string ColumnSize;
+        internal string Precision;
+        internal string Scale;
+        internal string Property;
+        internal string Reference;
+        internal string Relationships;
+        internal bool IsKey;
+        internal bool ReadOnly;
+        internal bool Normalized;
+        internal bool IsNullable;
+        internal int Validate = -1;
+        internal ItemBag OtherAttributes = new ItemBag();
     }
 
     /// <summary>Where a keyword writes its name (U).</summary>
