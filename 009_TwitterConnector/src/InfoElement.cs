@@ -22,13 +22,13 @@ namespace Twitter.Connector
 			string restrictUser = "";
 			string restrictRole = "";
 			IndexTable<string, string> others = new IndexTable<string, string>();
-			ItemLoader.G(this.definition.FF());
-			Cursor cursor = this.definition.W.GetCursor();
+			ItemLoader.G(this.definition.GetAttributes());
+			Cursor cursor = this.definition.Attributes.GetCursor();
 			while (cursor.MoveNext())
 			{
 				AttributeNode attribute = (AttributeNode)cursor.GetCurrent();
-				string attrName = attribute.V();
-				string attrValue = attribute.C();
+				string attrName = attribute.GetName();
+				string attrValue = attribute.GetValue();
 				bool skip = !attrName.StartsWith("desc");
 				if (!skip)
 				{
@@ -106,7 +106,7 @@ namespace Twitter.Connector
 														}
 														else
 														{
-															skip = !attribute.B().Equals("other");
+															skip = !attribute.GetPrefix().Equals("other");
 															if (!skip)
 															{
 																others.Add("other:" + attrName, attrValue);
@@ -153,7 +153,7 @@ namespace Twitter.Connector
 					text.Append("validate=\"").Append((validate == 1) ? "true" : "false").Append("\" ");
 				}
 				text.Append(">");
-				ItemList children = this.definition.FH();
+				ItemList children = this.definition.GetChildren();
 				cursor = children.GetCursor();
 				while (cursor.MoveNext())
 				{

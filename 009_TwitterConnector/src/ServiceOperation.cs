@@ -668,11 +668,11 @@ namespace Twitter.Connector
 			ItemDefinition definition = parser.cda;
 			if(element.Equals("info"))
 			{
-				for(int i = 0; i < definition.W.Count(); i++)
+				for(int i = 0; i < definition.Attributes.Count(); i++)
 				{
-					AttributeNode node = (AttributeNode)definition.W.Get(i);
-					string key = node.V().ToLower();
-					string value = node.C();
+					AttributeNode node = (AttributeNode)definition.Attributes.Get(i);
+					string key = node.GetName().ToLower();
+					string value = node.GetValue();
 					if(key.StartsWith("desc"))
 					{
 						Description = value;
@@ -729,7 +729,7 @@ namespace Twitter.Connector
 					{
 						RestrictRole = value;
 					}
-					else if(node.B().Equals("other"))
+					else if(node.GetPrefix().Equals("other"))
 					{
 						OtherInfo.Add(key, value);
 					}
@@ -738,12 +738,12 @@ namespace Twitter.Connector
 			else if(element.Equals("input"))
 			{
 				OperationArgument argument = new OperationArgument();
-				for(int i = 0; i < definition.W.Count(); i++)
+				for(int i = 0; i < definition.Attributes.Count(); i++)
 				{
-					AttributeNode node = (AttributeNode)definition.W.Get(i);
-					string key = node.V().ToLower();
-					string value = node.C();
-					string space = node.B().ToLower();
+					AttributeNode node = (AttributeNode)definition.Attributes.Get(i);
+					string key = node.GetName().ToLower();
+					string value = node.GetValue();
+					string space = node.GetPrefix().ToLower();
 					if(space.Equals("other"))
 					{
 						argument.OtherAttributes.Add(key, value);
@@ -825,12 +825,12 @@ namespace Twitter.Connector
 			{
 				OperationArgument argument = new OperationArgument();
 				bool nullableSet = false;
-				for(int i = 0; i < definition.W.Count(); i++)
+				for(int i = 0; i < definition.Attributes.Count(); i++)
 				{
-					AttributeNode node = (AttributeNode)definition.W.Get(i);
-					string key = node.V().ToLower();
-					string space = node.B().ToLower();
-					string value = node.C();
+					AttributeNode node = (AttributeNode)definition.Attributes.Get(i);
+					string key = node.GetName().ToLower();
+					string space = node.GetPrefix().ToLower();
+					string value = node.GetValue();
 					if(space.Equals("other"))
 					{
 						argument.OtherAttributes.Add(key, value);
@@ -931,11 +931,11 @@ namespace Twitter.Connector
 			else if(element.Equals("ns"))
 			{
 				KeyValue ns = new KeyValue();
-				for(int i = 0; i < definition.W.Count(); i++)
+				for(int i = 0; i < definition.Attributes.Count(); i++)
 				{
-					AttributeNode node = (AttributeNode)definition.W.Get(i);
-					string key = node.V().ToLower();
-					string value = node.C();
+					AttributeNode node = (AttributeNode)definition.Attributes.Get(i);
+					string key = node.GetName().ToLower();
+					string value = node.GetValue();
 					if(key.StartsWith("pref"))
 					{
 						ns.j = value;
@@ -955,12 +955,12 @@ namespace Twitter.Connector
 			else if(element.Equals("output"))
 			{
 				OperationArgument argument = new OperationArgument();
-				for(int i = 0; i < definition.W.Count(); i++)
+				for(int i = 0; i < definition.Attributes.Count(); i++)
 				{
-					AttributeNode node = (AttributeNode)definition.W.Get(i);
-					string key = node.V().ToLower();
-					string space = node.B().ToLower();
-					string value = node.C();
+					AttributeNode node = (AttributeNode)definition.Attributes.Get(i);
+					string key = node.GetName().ToLower();
+					string space = node.GetPrefix().ToLower();
+					string value = node.GetValue();
 					if(space.Equals("other"))
 					{
 						argument.OtherAttributes.Add(key, value);

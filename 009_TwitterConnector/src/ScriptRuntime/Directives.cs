@@ -60,7 +60,7 @@ namespace Twitter.Connector
         }
     }
 
-    /// <summary>One attribute of a keyword: its prefix (B), name (V) and value (C).</summary>
+    /// <summary>One attribute of a keyword: its prefix, name and value.</summary>
     internal sealed class AttributeNode
     {
         private readonly string prefix;
@@ -74,17 +74,17 @@ namespace Twitter.Connector
             this.value = value;
         }
 
-        public string B()
+        public string GetPrefix()
         {
             return prefix;
         }
 
-        public string V()
+        public string GetName()
         {
             return name;
         }
 
-        public string C()
+        public string GetValue()
         {
             return value;
         }
@@ -102,27 +102,27 @@ namespace Twitter.Connector
     }
 
     /// <summary>
-    /// A keyword as read from a script: its name, attributes (W), child definitions (FH), the
+    /// A keyword as read from a script: its name, attributes, child definitions, the
     /// element it wraps (e), the script it is in (i) and the phase it runs in (P).
     /// </summary>
     internal sealed class ItemDefinition
     {
         internal string Name;
-        internal ItemList W = new ItemList();
+        internal ItemList Attributes = new ItemList();
         internal ItemList Children = new ItemList();
         internal object e;
         internal ScriptSource i = new ScriptSource(null);
         internal int P;
 
-        public ItemList FH()
+        public ItemList GetChildren()
         {
             return Children;
         }
 
         /// <summary>The attributes to load.</summary>
-        public ItemList FF()
+        public ItemList GetAttributes()
         {
-            return W;
+            return Attributes;
         }
     }
 
@@ -134,7 +134,7 @@ namespace Twitter.Connector
             for (int n = 0; n < attributes.Count(); n++)
             {
                 AttributeNode attribute = attributes.Get(n) as AttributeNode;
-                if (attribute == null || Helpers.IsNullOrEmpty(attribute.V()))
+                if (attribute == null || Helpers.IsNullOrEmpty(attribute.GetName()))
                     throw new ConnectorException("mirorel:attribute", "A keyword attribute has no name.");
             }
         }
@@ -156,9 +156,9 @@ namespace Twitter.Connector
             {
                 AttributeNode attribute = (AttributeNode)wrapper.Attributes.Get(n);
                 text.Append(' ');
-                if (attribute.B().Length > 0)
-                    text.Append(attribute.B()).Append(':');
-                text.Append(attribute.V()).Append("=\"").Append(Helpers.EscapeXml(attribute.C())).Append('"');
+                if (attribute.GetPrefix().Length > 0)
+                    text.Append(attribute.GetPrefix()).Append(':');
+                text.Append(attribute.GetName()).Append("=\"").Append(Helpers.EscapeXml(attribute.GetValue())).Append('"');
             }
             return text.Append("/>").ToString();
         }
@@ -217,7 +217,7 @@ namespace Twitter.Connector
                     string name = a.Groups[1].Value;
                     int c = name.IndexOf(':');
                     string value = System.Net.WebUtility.HtmlDecode(a.Groups[2].Success ? a.Groups[2].Value : a.Groups[3].Value);
-                    cda.W.Add(new AttributeNode(c > 0 ? name.Substring(0, c) : "", c > 0 ? name.Substring(c + 1) : name, value));
+                    cda.Attributes.Add(new AttributeNode(c > 0 ? name.Substring(0, c) : "", c > 0 ? name.Substring(c + 1) : name, value));
                 }
                 if (Array.IndexOf(MetaElements, local) >= 0)
                     handler.ReadMetaElements(prefix, local, "", m.Groups[4].Value == "/");
@@ -228,11 +228,10 @@ namespace Twitter.Connector
     }
 
     /// <summary>
-    /// An input, output or data attribute of an operation as its info block describes it: name (f),
-    /// alias (K), type (A), description (L), allowed values (B), default (J), required (j), source (t),
-    /// style (V), group (H), other (q), column size (O), precision (N), scale (S), properties (G),
-    /// references (y), relationships (p), key (ble), read-only (blf), normalized (blg), nullable
-    /// (blh), validate (U: -1 unset, 0, 1) and attributes of other namespaces (u).
+    /// An input, output or data attribute of an operation as its info block describes it: name,
+    /// alias, type, description, allowed values, default, required, source, style, group, other,
+    /// column size, precision, scale, properties, references, relationships, key, read-only,
+    /// normalized, nullable, validate (-1 unset, 0, 1) and attributes of other namespaces.
     /// </summary>
     internal sealed class OperationArgument
     {
@@ -283,10 +282,10 @@ namespace Twitter.Connector
         public ExecutionWriter S(ItemDefinition definition)
         {
             text.Append("<").Append(definition.Name ?? "");
-            for (int n = 0; n < definition.W.Count(); n++)
+            for (int n = 0; n < definition.Attributes.Count(); n++)
             {
-                AttributeNode attribute = (AttributeNode)definition.W.Get(n);
-                text.Append(" ").Append(attribute.V()).Append("=\"").Append(attribute.C()).Append("\"");
+                AttributeNode attribute = (AttributeNode)definition.Attributes.Get(n);
+                text.Append(" ").Append(attribute.GetName()).Append("=\"").Append(attribute.GetValue()).Append("\"");
             }
             text.Append(">");
             return this;
