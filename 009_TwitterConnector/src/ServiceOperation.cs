@@ -147,8 +147,8 @@ namespace Twitter.Connector
 			for(int i = 0; i < Inputs.Count(); i++)
 			{
 				OperationArgument argument = (OperationArgument)Inputs.Get(i);
-				KnownAttribute attribute = Helpers.hV(argument.Name);
-				if(attribute == null || attribute.bls || attribute.t)
+				KnownAttribute attribute = Helpers.ParseAttributeName(argument.Name);
+				if(attribute == null || attribute.AllValues || attribute.IsPattern)
 				{
 					continue;
 				}
@@ -275,8 +275,8 @@ namespace Twitter.Connector
 			for(int i = 0; i < Inputs.Count(); i++)
 			{
 				OperationArgument argument = (OperationArgument)Inputs.Get(i);
-				KnownAttribute attribute = Helpers.hV(argument.Name);
-				if(attribute == null || attribute.bls || attribute.t)
+				KnownAttribute attribute = Helpers.ParseAttributeName(argument.Name);
+				if(attribute == null || attribute.AllValues || attribute.IsPattern)
 				{
 					continue;
 				}
@@ -784,14 +784,14 @@ namespace Twitter.Connector
 					else if(key.Equals("source") || key.Equals("src"))
 					{
 						argument.Source = value;
-						KnownAttribute attribute = Helpers.hV(argument.Source);
-						if(attribute == null || attribute.bls || attribute.t)
+						KnownAttribute attribute = Helpers.ParseAttributeName(argument.Source);
+						if(attribute == null || attribute.AllValues || attribute.IsPattern)
 						{
 							argument.Source = null;
 						}
 						else
 						{
-							argument.Source = attribute.u;
+							argument.Source = attribute.Name;
 						}
 					}
 					else if(key.Equals("group"))
@@ -1110,42 +1110,42 @@ namespace Twitter.Connector
 			for(int i = 0; i < Attributes.Count(); i++)
 			{
 				OperationArgument argument = (OperationArgument)Attributes.Get(i);
-				KnownAttribute attribute = Helpers.hV(argument.Name.Replace(" ", ""));
+				KnownAttribute attribute = Helpers.ParseAttributeName(argument.Name.Replace(" ", ""));
 				if(attribute == null)
 				{
 					throw new ConnectorException(serviceName, "Info could not be processed. An invalid attribute name '" + argument.Name + "' was used.");
 				}
 				if(argument.IsKey)
 				{
-					keyNames.Add(attribute.u);
+					keyNames.Add(attribute.Name);
 				}
-				if(!attribute.bls && !attribute.t)
+				if(!attribute.AllValues && !attribute.IsPattern)
 				{
 					string value = postData.GetAttribute(Helpers.IsNullOrEmpty(argument.Alias) ? argument.Name : argument.Alias, false);
 					if(value == null)
 					{
-						value = postData.GetAttribute(attribute.u, false);
+						value = postData.GetAttribute(attribute.Name, false);
 					}
 					if(value == null)
 					{
-						value = postData.GetAttribute(attribute.w, false);
+						value = postData.GetAttribute(attribute.Text, false);
 					}
-					if(pathInfo.GetValue(attribute.u) != null)
+					if(pathInfo.GetValue(attribute.Name) != null)
 					{
-						meta.SetAttribute("odatapath:" + attribute.u, pathInfo.GetValue(attribute.u));
+						meta.SetAttribute("odatapath:" + attribute.Name, pathInfo.GetValue(attribute.Name));
 					}
-					int count = input.CountValues(attribute.u, true);
+					int count = input.CountValues(attribute.Name, true);
 					if(count > 1)
 					{
 						throw new ConnectorException(serviceName, "The data table " + GetOperationName() + " expects a single value for the attribute '" + argument.Name + "'. More than one value was provided.");
 					}
 					if(value == null)
 					{
-						value = input.GetValue(attribute.u);
+						value = input.GetValue(attribute.Name);
 					}
 					if(value == null)
 					{
-						value = input.GetValue(attribute.w);
+						value = input.GetValue(attribute.Text);
 					}
 					if(value != null)
 					{
@@ -1178,11 +1178,11 @@ namespace Twitter.Connector
 							}
 						}
 					}
-					info.SetAttribute(attribute.u, value);
+					info.SetAttribute(attribute.Name, value);
 				}
-				else if(attribute.bls)
+				else if(attribute.AllValues)
 				{
-					ItemList list = input.GetValues(attribute.w, true);
+					ItemList list = input.GetValues(attribute.Text, true);
 					if(list != null)
 					{
 						for(int j = 0; j < list.Count(); j++)
@@ -1218,7 +1218,7 @@ namespace Twitter.Connector
 							}
 						}
 					}
-					info.SetAttribute(attribute.w, list);
+					info.SetAttribute(attribute.Text, list);
 				}
 				else
 				{
@@ -1279,20 +1279,20 @@ namespace Twitter.Connector
 			{
 				OperationArgument argument = (OperationArgument)Inputs.Get(i);
 				string attributeName = argument.Name.Replace(" ", "");
-				KnownAttribute attribute = Helpers.hV(attributeName);
+				KnownAttribute attribute = Helpers.ParseAttributeName(attributeName);
 				if(attribute == null)
 				{
 					throw ExceptionFactory.Create(serviceName, "The inputs could not be processed. An invalid attribute name '{0}' was used.", new object[] { argument.Name });
 				}
-				if(!attribute.bls && !attribute.t)
+				if(!attribute.AllValues && !attribute.IsPattern)
 				{
 					bool found = false;
 					string value = null;
-					int count = input.CountValues(attribute.w, true);
+					int count = input.CountValues(attribute.Text, true);
 					if(count == 1)
 					{
 						found = true;
-						value = input.GetValue(attribute.w);
+						value = input.GetValue(attribute.Text);
 						if(argument.Values != null && argument.Values.Count() > 0)
 						{
 							string allowed = "";
@@ -1351,12 +1351,12 @@ namespace Twitter.Connector
 					}
 					if(found)
 					{
-						target.SetAttribute(attribute.w, value);
+						target.SetAttribute(attribute.Text, value);
 					}
 				}
-				else if(attribute.bls)
+				else if(attribute.AllValues)
 				{
-					ItemList list = input.GetValues(attribute.w, true);
+					ItemList list = input.GetValues(attribute.Text, true);
 					if(argument.Required && (list == null || list.Count() == 0))
 					{
 						throw ExceptionFactory.Create(serviceName, "The attribute {0} is required by {1}.", new object[] { argument.Name, GetOperationName() });
@@ -1396,7 +1396,7 @@ namespace Twitter.Connector
 							}
 						}
 					}
-					target.SetAttribute(attribute.w, list);
+					target.SetAttribute(attribute.Text, list);
 				}
 				else
 				{

@@ -191,27 +191,27 @@ namespace Twitter.Connector
             return Uri.UnescapeDataString(value);
         }
 
-        /// <summary>An attribute name as a script writes it: name, name# (all values) or a pattern with *; null when it is no name. u is the name without #, w as written.</summary>
-        public static KnownAttribute hV(string name)
+        /// <summary>An attribute name as a script writes it: name, name# (all values) or a pattern with *; null when it is no name.</summary>
+        public static KnownAttribute ParseAttributeName(string name)
         {
             if (IsNullOrEmpty(name) || !Regex.IsMatch(name, "^[A-Za-z_][A-Za-z0-9_:.\\-]*#?$|^[A-Za-z0-9_:.\\-]*\\*[A-Za-z0-9_:.\\-*]*$"))
                 return null;
             KnownAttribute attribute = new KnownAttribute();
-            attribute.t = name.IndexOf('*') >= 0;
-            attribute.bls = !attribute.t && name.EndsWith("#");
-            attribute.u = attribute.bls ? name.Substring(0, name.Length - 1) : name;
-            attribute.w = name;
+            attribute.IsPattern = name.IndexOf('*') >= 0;
+            attribute.AllValues = !attribute.IsPattern && name.EndsWith("#");
+            attribute.Name = attribute.AllValues ? name.Substring(0, name.Length - 1) : name;
+            attribute.Text = name;
             return attribute;
         }
     }
 
-    /// <summary>An attribute name read by Helpers.hV: u the name without #, w the name as written, bls all values (#), t a pattern.</summary>
+    /// <summary>An attribute name read by Helpers.ParseAttributeName: the name without #, the name as written, all values (#), a pattern.</summary>
     internal sealed class KnownAttribute
     {
-        internal string u;
-        internal string w;
-        internal bool bls;
-        internal bool t;
+        internal string Name;
+        internal string Text;
+        internal bool AllValues;
+        internal bool IsPattern;
     }
 
     /// <summary>A name=value pair read from its text (V): j the name, f the value; j stays null without '='.</summary>
