@@ -160,10 +160,10 @@ namespace Twitter.Connector
 				{
 					PushCallback(callback);
 				}
-				skip = !(this.Options.o == null);
+				skip = !(this.Options.OperationName == null);
 				if (!skip)
 				{
-					this.Options.o = name;
+					this.Options.OperationName = name;
 				}
 				action.yj(this, true);
 			}
@@ -258,7 +258,7 @@ namespace Twitter.Connector
 		{
 			Pipeline returns = new ReturnPipeline(Compiler, this.dataSource);
 			Pipeline script = new ScriptPipeline(returns, Compiler);
-			this.Options.B = script;
+			this.Options.Pipeline = script;
 		}
 		public string ReadValue(string name)
 		{
@@ -472,7 +472,7 @@ namespace Twitter.Connector
 		}
 		public Pipeline GetPipeline()
 		{
-			Pipeline pipeline = this.Options.B;
+			Pipeline pipeline = this.Options.Pipeline;
 			return pipeline;
 		}
 		public ICommand GetSource(string name)
@@ -707,14 +707,14 @@ namespace Twitter.Connector
 					skip = !name.Equals("@html");
 					if (!skip)
 					{
-						this.Options.p = "html";
+						this.Options.Format = "html";
 					}
 					else
 					{
 						skip = !name.Equals("@html-x");
 						if (!skip)
 						{
-							this.Options.p = "html";
+							this.Options.Format = "html";
 							Helpers.N("ex_non_rss", this.Options);
 						}
 						else
@@ -722,15 +722,15 @@ namespace Twitter.Connector
 							skip = !name.Equals("@info");
 							if (!skip)
 							{
-								this.Options.U = "info";
+								this.Options.Mode = "info";
 							}
 							else
 							{
 								skip = !name.Equals("@info-j");
 								if (!skip)
 								{
-									this.Options.p = "info-j";
-									this.Options.U = "info";
+									this.Options.Format = "info-j";
+									this.Options.Mode = "info";
 								}
 								else
 								{
@@ -749,36 +749,36 @@ namespace Twitter.Connector
 										skip = !name.Equals("@odata");
 										if (!skip)
 										{
-											this.Options.p = "odata";
+											this.Options.Format = "odata";
 										}
 										else
 										{
 											skip = !name.Equals("@odataj");
 											if (!skip)
 											{
-												this.Options.p = "odata_json";
+												this.Options.Format = "odata_json";
 											}
 											else
 											{
 												skip = !name.Equals("@infoxml");
 												if (!skip)
 												{
-													this.Options.p = "infoxml";
-													this.Options.U = "info";
+													this.Options.Format = "infoxml";
+													this.Options.Mode = "info";
 												}
 												else
 												{
 													skip = !name.Equals("@json");
 													if (!skip)
 													{
-														this.Options.p = "json";
+														this.Options.Format = "json";
 													}
 													else
 													{
 														skip = !name.Equals("@json-x");
 														if (!skip)
 														{
-															this.Options.p = "json";
+															this.Options.Format = "json";
 															Helpers.N("ex_non_rss", this.Options);
 														}
 														else
@@ -786,7 +786,7 @@ namespace Twitter.Connector
 															skip = !name.Equals("@jsonp") && !name.Equals("@callback");
 															if (!skip)
 															{
-																this.Options.p = "jsonp";
+																this.Options.Format = "jsonp";
 																ItemList values;
 																skip = !Helpers.IsNullOrEmpty(value);
 																if (!skip)
@@ -813,35 +813,35 @@ namespace Twitter.Connector
 																{
 																	value = "jsonpResponse";
 																}
-																this.Options.L = value;
+																this.Options.Callback = value;
 															}
 															else
 															{
 																skip = !name.Equals("@rss");
 																if (!skip)
 																{
-																	this.Options.p = "rss";
+																	this.Options.Format = "rss";
 																}
 																else
 																{
 																	skip = !name.Equals("@csv");
 																	if (!skip)
 																	{
-																		this.Options.p = "csv";
+																		this.Options.Format = "csv";
 																	}
 																	else
 																	{
 																		skip = !name.Equals("@console");
 																		if (!skip)
 																		{
-																			this.Options.p = "console";
+																			this.Options.Format = "console";
 																		}
 																		else
 																		{
 																			skip = !name.Equals("@csv-x");
 																			if (!skip)
 																			{
-																				this.Options.p = "csv";
+																				this.Options.Format = "csv";
 																				Helpers.N("ex_non_rss", this.Options);
 																			}
 																			else
@@ -849,14 +849,14 @@ namespace Twitter.Connector
 																				skip = !name.Equals("@tsv");
 																				if (!skip)
 																				{
-																					this.Options.p = "tsv";
+																					this.Options.Format = "tsv";
 																				}
 																				else
 																				{
 																					skip = !name.Equals("@tsv-x");
 																					if (!skip)
 																					{
-																						this.Options.p = "tsv";
+																						this.Options.Format = "tsv";
 																						Helpers.N("ex_non_rss", this.Options);
 																					}
 																					else
@@ -871,8 +871,8 @@ namespace Twitter.Connector
 																							skip = !name.Equals("@infocon");
 																							if (!skip)
 																							{
-																								this.Options.U = "info";
-																								this.Options.p = "infocon";
+																								this.Options.Mode = "info";
+																								this.Options.Format = "infocon";
 																							}
 																							else
 																							{
@@ -882,8 +882,8 @@ namespace Twitter.Connector
 																									skip = !value.Equals("info");
 																									if (!skip)
 																									{
-																										this.Options.U = "info";
-																										this.Options.p = "googlegadgetinfo";
+																										this.Options.Mode = "info";
+																										this.Options.Format = "googlegadgetinfo";
 																									}
 																									else
 																									{
@@ -895,16 +895,16 @@ namespace Twitter.Connector
 																									skip = !name.Equals("@xls");
 																									if (!skip)
 																									{
-																										this.Options.p = "iqy";
-																										this.Options.U = "info";
+																										this.Options.Format = "iqy";
+																										this.Options.Mode = "info";
 																									}
 																									else
 																									{
 																										skip = !name.Equals("@xls-x");
 																										if (!skip)
 																										{
-																											this.Options.p = "iqy";
-																											this.Options.U = "info";
+																											this.Options.Format = "iqy";
+																											this.Options.Mode = "info";
 																											Helpers.N("ex_non_rss", this.Options);
 																										}
 																										else
@@ -912,21 +912,21 @@ namespace Twitter.Connector
 																											skip = !name.Equals("@atom");
 																											if (!skip)
 																											{
-																												this.Options.p = "atom";
+																												this.Options.Format = "atom";
 																											}
 																											else
 																											{
 																												skip = !name.Equals("@csize");
 																												if (!skip)
 																												{
-																													this.Options.t = value;
+																													this.Options.ChunkSize = value;
 																												}
 																												else
 																												{
 																													skip = !name.Equals("@soap");
 																													if (!skip)
 																													{
-																														this.Options.p = "soap";
+																														this.Options.Format = "soap";
 																													}
 																													else
 																													{
@@ -940,37 +940,37 @@ namespace Twitter.Connector
 																															skip = !name.Equals("@wsdl");
 																															if (!skip)
 																															{
-																																this.Options.U = "info";
-																																this.Options.p = "wsdl";
+																																this.Options.Mode = "info";
+																																this.Options.Format = "wsdl";
 																															}
 																															else
 																															{
 																																skip = !name.StartsWith("@odata");
 																																if (!skip)
 																																{
-																																	this.Options.p = "odata";
+																																	this.Options.Format = "odata";
 																																}
 																																else
 																																{
 																																	skip = !name.StartsWith("@dsdefault");
 																																	if (!skip)
 																																	{
-																																		this.Options.p = "dsdefault";
+																																		this.Options.Format = "dsdefault";
 																																	}
 																																	else
 																																	{
 																																		skip = !name.Equals("@phone");
 																																		if (!skip)
 																																		{
-																																			this.Options.p = "phone";
+																																			this.Options.Format = "phone";
 																																		}
 																																		else
 																																		{
 																																			skip = !name.Equals("@phoneinfo");
 																																			if (!skip)
 																																			{
-																																				this.Options.p = "phoneinfo";
-																																				this.Options.U = "info";
+																																				this.Options.Format = "phoneinfo";
+																																				this.Options.Mode = "info";
 																																			}
 																																			else
 																																			{
@@ -984,7 +984,7 @@ namespace Twitter.Connector
 																																					skip = !formatGiven;
 																																					if (!skip)
 																																					{
-																																						this.Options.p = value;
+																																						this.Options.Format = value;
 																																					}
 																																					else
 																																					{

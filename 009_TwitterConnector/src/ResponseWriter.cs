@@ -7,7 +7,7 @@ namespace Twitter.Connector
 		}
 		public void WriteResponse(ExecutionContext context)
 		{
-			byte[] data = context.Options.f;
+			byte[] data = context.Options.Response;
 			try
 			{
 				bool skip = context.Response == null || data == null;

@@ -328,26 +328,26 @@ namespace Twitter.Connector
 
 		public void Respond(ExecutionContext context)
 		{
-			if(context.Options.p != null && context.Options.p.Equals("infocon"))
+			if(context.Options.Format != null && context.Options.Format.Equals("infocon"))
 			{
 				string usage = BuildUsageText();
-				context.Options.f = ByteEncoder.jf(usage);
+				context.Options.Response = ByteEncoder.jf(usage);
 			}
-			else if(context.Options.p != null && context.Options.p.Equals("wsdl"))
+			else if(context.Options.Format != null && context.Options.Format.Equals("wsdl"))
 			{
 				string wsdl = new WsdlGenerator().i(this, context.GetInput());
-				context.Options.f = ByteEncoder.jf(wsdl);
+				context.Options.Response = ByteEncoder.jf(wsdl);
 			}
-			else if(context.Options.p != null && context.Options.p.Equals("googlegadgetinfo"))
+			else if(context.Options.Format != null && context.Options.Format.Equals("googlegadgetinfo"))
 			{
 				string gadget = BuildGadgetXml();
 				if(context.GetItem("") != null)
 				{
 					context.GetItem("").SetAttribute("Content-Type", "application/xml");
 				}
-				context.Options.f = ByteEncoder.jf(gadget);
+				context.Options.Response = ByteEncoder.jf(gadget);
 			}
-			else if(context.Options.p != null && context.Options.p.Equals("iqy"))
+			else if(context.Options.Format != null && context.Options.Format.Equals("iqy"))
 			{
 				string format = "@html";
 				if(Helpers.w("ex_non_rss", context.Options))
@@ -360,23 +360,23 @@ namespace Twitter.Connector
 					context.GetItem("").SetAttribute("Content-Type", "application/vnd.ms-excel");
 					context.GetItem("").SetAttribute("Content-Disposition", "attachment; filename=" + GetOperationName() + ".xml");
 				}
-				context.Options.f = ByteEncoder.jf(query);
+				context.Options.Response = ByteEncoder.jf(query);
 			}
-			else if(context.Options.p != null && context.Options.p.Equals("infoxml"))
+			else if(context.Options.Format != null && context.Options.Format.Equals("infoxml"))
 			{
 				string info = BuildXmlInfo();
-				context.Options.f = ByteEncoder.jf(info);
+				context.Options.Response = ByteEncoder.jf(info);
 			}
-			else if(context.Options.p != null && context.Options.p.Equals("info-j"))
+			else if(context.Options.Format != null && context.Options.Format.Equals("info-j"))
 			{
 				context.GetItem("").SetAttribute("Content-Type", "application/json;charset=utf-8");
 				string info = BuildJsonInfo();
-				context.Options.f = ByteEncoder.jf(info);
+				context.Options.Response = ByteEncoder.jf(info);
 			}
-			else if(context.Options.p != null && context.Options.p.Equals("phoneinfo"))
+			else if(context.Options.Format != null && context.Options.Format.Equals("phoneinfo"))
 			{
 				string info = BuildPhoneHtml();
-				context.Options.f = ByteEncoder.jf(info);
+				context.Options.Response = ByteEncoder.jf(info);
 			}
 			else
 			{
@@ -1450,7 +1450,7 @@ namespace Twitter.Connector
 		{
 			Item output = context.GetOutputItem();
 			Item meta = context.GetMeta();
-			string resolverSource = context.Options.Q;
+			string resolverSource = context.Options.ResolverSource;
 			Item info = new Item("info_item");
 			ProcessInputs(context, info, input, resolverSource);
 			meta.SetAttribute("_opname", GetOperationName());

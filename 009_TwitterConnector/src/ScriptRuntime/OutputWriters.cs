@@ -52,12 +52,12 @@ namespace Twitter.Connector
             }
             else
             {
-                byte[] previous = context.Options.f ?? new byte[0];
+                byte[] previous = context.Options.Response ?? new byte[0];
                 byte[] text = ByteEncoder.jf(F.ToString());
                 byte[] all = new byte[previous.Length + text.Length];
                 Buffer.BlockCopy(previous, 0, all, 0, previous.Length);
                 Buffer.BlockCopy(text, 0, all, previous.Length, text.Length);
-                context.Options.f = all;
+                context.Options.Response = all;
             }
             F.SetLength(0);
         }

@@ -83,26 +83,26 @@ namespace Twitter.Connector
     }
 
     /// <summary>
-    /// The options of one request: the format asked for (p), the mode (U), the operation's name (o),
-    /// the JSONP callback (L), the chunk size (t), the response bytes (f), the value resolver's
-    /// source (Q), the pipeline (B), flags and the named options set through Helpers.N.
+    /// The options of one request: the format asked for, the mode, the operation's name, the JSONP
+    /// callback, the chunk size, the response bytes, the value resolver's source, the pipeline,
+    /// flags and the named options set through Helpers.N.
     /// </summary>
     internal sealed class RequestOptions
     {
         /// <summary>Settings of the runtime; 0: names starting with _ are reserved.</summary>
         internal static bool[] Flags = new bool[] { true };
 
-        internal string o;
-        internal string p;
-        internal string U;
-        internal string L;
-        internal string t;
+        internal string OperationName;
+        internal string Format;
+        internal string Mode;
+        internal string Callback;
+        internal string ChunkSize;
         internal string x;
-        internal string Q;
-        internal byte[] f;
+        internal string ResolverSource;
+        internal byte[] Response;
         internal bool b;
         internal bool blu;
-        internal Pipeline B;
+        internal Pipeline Pipeline;
         internal readonly HashSet<string> Set = new HashSet<string>();
 
         public static bool T(int flag)
