@@ -394,11 +394,11 @@ namespace Twitter.Connector
 			}
 			catch (Exception ex)
 			{
-				message = "Execute '" + source + "." + function + "' function failed: " + ErrorFormatter.r(ex);
+				message = "Execute '" + source + "." + function + "' function failed: " + ErrorFormatter.GetExceptionMessage(ex);
 				bool skip = ex.InnerException == null;
 				if (!skip)
 				{
-					message = message + " " + ErrorFormatter.r(ex.InnerException);
+					message = message + " " + ErrorFormatter.GetExceptionMessage(ex.InnerException);
 				}
 				throw new ConnectorException("mirorel:invoke_function", message);
 			}

@@ -768,7 +768,7 @@ namespace Twitter.Connector {
                 try {
                     cols = this.connection.TableColumns(catalog, scname, tbname);
                 } catch (Exception e) {
-                    this.connection.WriteLog(ErrorFormatter.r(e), 1);
+                    this.connection.WriteLog(ErrorFormatter.GetExceptionMessage(e), 1);
                 }
             } else {
                 ColumnListOptions description = new ColumnListOptions();
@@ -784,7 +784,7 @@ namespace Twitter.Connector {
                     ColumnInfo[] columnInfos = this.connection.Columns(catalog, scname, tbname, description);
                     cols = new ColumnSource(columnInfos);
                 } catch (Exception e) {
-                    this.connection.WriteLog(ErrorFormatter.r(e), 1);
+                    this.connection.WriteLog(ErrorFormatter.GetExceptionMessage(e), 1);
                 }
             }
             if (StringHelper.HasWildcards(this.schemaNamePattern, null) && this.schemaNamePattern != null) {
@@ -963,14 +963,14 @@ namespace Twitter.Connector {
                 try {
                     columns = this.connection.ForeignKeys(catalog, scname, tbname, 2);
                 } catch (Exception e) {
-                    this.connection.WriteLog(ErrorFormatter.r(e), 1);
+                    this.connection.WriteLog(ErrorFormatter.GetExceptionMessage(e), 1);
                 }
                 ret = this.BuildForeignKeyRows(columns, "FOREIGNKEY_TYPE_EXPORT");
             } else {
                 try {
                     columns = this.connection.ForeignKeys(catalog, scname, tbname, 1);
                 } catch (Exception e) {
-                    this.connection.WriteLog(ErrorFormatter.r(e), 1);
+                    this.connection.WriteLog(ErrorFormatter.GetExceptionMessage(e), 1);
                 }
                 ret = this.BuildForeignKeyRows(columns, "FOREIGNKEY_TYPE_IMPORT");
             }
@@ -1721,7 +1721,7 @@ namespace Twitter.Connector {
                     try {
                         return FilterRows(condition.GetResolvedLeftName(), condition.GetOperatorAsString(), condition.GetRight().Evaluate().GetValueAsString(), rows);
                     } catch (Exception e) {
-                        throw new ConnectorException("", ErrorFormatter.r(e), e);
+                        throw new ConnectorException("", ErrorFormatter.GetExceptionMessage(e), e);
                     }
                 }
             }
@@ -1736,7 +1736,7 @@ namespace Twitter.Connector {
                     try {
                         return FilterRows(condition.GetResolvedLeftName(), condition.GetOperatorAsString(), condition.GetRight().Evaluate().GetValueAsString(), rows);
                     } catch (Exception e) {
-                        throw new ConnectorException("", ErrorFormatter.r(e), e);
+                        throw new ConnectorException("", ErrorFormatter.GetExceptionMessage(e), e);
                     }
                 }
             }

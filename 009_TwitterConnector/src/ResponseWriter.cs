@@ -19,7 +19,7 @@ namespace Twitter.Connector
 			}
 			catch (System.IO.IOException ex)
 			{
-				throw new ConnectorException("mirorel:write_response", "The MelmeTro Engine failed to write to the response because of the following error. " + ErrorFormatter.r(ex));
+				throw new ConnectorException("mirorel:write_response", "The MelmeTro Engine failed to write to the response because of the following error. " + ErrorFormatter.GetExceptionMessage(ex));
 			}
 		}
 		public void WriteError(ExecutionContext context, ConnectorException error)
@@ -29,22 +29,22 @@ namespace Twitter.Connector
 				bool skip = context.Response == null || error == null;
 				if (!skip)
 				{
-					context.Response.WA(ByteEncoder.jf("ERROR:"));
+					context.Response.WA(ByteEncoder.GetBytes("ERROR:"));
 					skip = !Helpers.w("prevent_error_details", context.Options);
 					if (!skip)
 					{
-						context.Response.WA(ByteEncoder.jf("Internal Server Error."));
+						context.Response.WA(ByteEncoder.GetBytes("Internal Server Error."));
 					}
 					else
 					{
-						context.Response.WA(ByteEncoder.jf(ErrorFormatter.r(error)));
+						context.Response.WA(ByteEncoder.GetBytes(ErrorFormatter.GetExceptionMessage(error)));
 					}
 					context.Response.Wv();
 				}
 			}
 			catch (System.IO.IOException ex)
 			{
-				throw new ConnectorException("mirorel:write_response", "The MelmeTro Engine failed to write to the response because of the following error. " + ErrorFormatter.r(ex));
+				throw new ConnectorException("mirorel:write_response", "The MelmeTro Engine failed to write to the response because of the following error. " + ErrorFormatter.GetExceptionMessage(ex));
 			}
 		}
 		public void Complete(ExecutionContext context)

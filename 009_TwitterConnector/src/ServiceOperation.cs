@@ -331,12 +331,12 @@ namespace Twitter.Connector
 			if(context.Options.Format != null && context.Options.Format.Equals("infocon"))
 			{
 				string usage = BuildUsageText();
-				context.Options.Response = ByteEncoder.jf(usage);
+				context.Options.Response = ByteEncoder.GetBytes(usage);
 			}
 			else if(context.Options.Format != null && context.Options.Format.Equals("wsdl"))
 			{
 				string wsdl = new WsdlGenerator().i(this, context.GetInput());
-				context.Options.Response = ByteEncoder.jf(wsdl);
+				context.Options.Response = ByteEncoder.GetBytes(wsdl);
 			}
 			else if(context.Options.Format != null && context.Options.Format.Equals("googlegadgetinfo"))
 			{
@@ -345,7 +345,7 @@ namespace Twitter.Connector
 				{
 					context.GetItem("").SetAttribute("Content-Type", "application/xml");
 				}
-				context.Options.Response = ByteEncoder.jf(gadget);
+				context.Options.Response = ByteEncoder.GetBytes(gadget);
 			}
 			else if(context.Options.Format != null && context.Options.Format.Equals("iqy"))
 			{
@@ -360,23 +360,23 @@ namespace Twitter.Connector
 					context.GetItem("").SetAttribute("Content-Type", "application/vnd.ms-excel");
 					context.GetItem("").SetAttribute("Content-Disposition", "attachment; filename=" + GetOperationName() + ".xml");
 				}
-				context.Options.Response = ByteEncoder.jf(query);
+				context.Options.Response = ByteEncoder.GetBytes(query);
 			}
 			else if(context.Options.Format != null && context.Options.Format.Equals("infoxml"))
 			{
 				string info = BuildXmlInfo();
-				context.Options.Response = ByteEncoder.jf(info);
+				context.Options.Response = ByteEncoder.GetBytes(info);
 			}
 			else if(context.Options.Format != null && context.Options.Format.Equals("info-j"))
 			{
 				context.GetItem("").SetAttribute("Content-Type", "application/json;charset=utf-8");
 				string info = BuildJsonInfo();
-				context.Options.Response = ByteEncoder.jf(info);
+				context.Options.Response = ByteEncoder.GetBytes(info);
 			}
 			else if(context.Options.Format != null && context.Options.Format.Equals("phoneinfo"))
 			{
 				string info = BuildPhoneHtml();
-				context.Options.Response = ByteEncoder.jf(info);
+				context.Options.Response = ByteEncoder.GetBytes(info);
 			}
 			else
 			{

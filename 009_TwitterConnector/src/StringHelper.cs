@@ -264,10 +264,5 @@ namespace Twitter.Connector
         {
             return StringHelper.GetMessage(ex);
         }
-
-        public static string r(Exception ex)
-        {
-            return StringHelper.GetMessage(ex);
-        }
     }
 }

@@ -247,7 +247,7 @@ namespace Twitter.Connector
     /// <summary>Text as UTF-8 bytes.</summary>
     internal static class ByteEncoder
     {
-        public static byte[] jf(string text)
+        public static byte[] GetBytes(string text)
         {
             return Encoding.UTF8.GetBytes(text ?? "");
         }

@@ -47,13 +47,13 @@ namespace Twitter.Connector
                 return;
             if (context.Response != null)
             {
-                context.Response.WA(ByteEncoder.jf(F.ToString()));
+                context.Response.WA(ByteEncoder.GetBytes(F.ToString()));
                 context.Response.Wv();
             }
             else
             {
                 byte[] previous = context.Options.Response ?? new byte[0];
-                byte[] text = ByteEncoder.jf(F.ToString());
+                byte[] text = ByteEncoder.GetBytes(F.ToString());
                 byte[] all = new byte[previous.Length + text.Length];
                 Buffer.BlockCopy(previous, 0, all, 0, previous.Length);
                 Buffer.BlockCopy(text, 0, all, previous.Length, text.Length);
