@@ -270,31 +270,31 @@ namespace Twitter.Connector
 
     /// <summary>
     /// Base of the cache writers: a subclass gives the statement (BuildStatement, @p1 ... for the
-    /// columns in order) and its own Execute; by makes the command of that statement with a
-    /// parameter a column and the table of the rows written, J writes each row of a result set
+    /// columns in order) and its own Execute; BuildCommand makes the command of that statement with a
+    /// parameter a column and the table of the rows written, WriteRows writes each row of a result set
     /// through it (committing every N rows of the request when N is above 0). SchemaManager makes
     /// and widens the tables of the cache database.
     /// </summary>
     internal abstract class WriteOperationBase
     {
-        protected internal ProviderContext j;
-        protected internal ILogger asd;
+        protected internal ProviderContext Context;
+        protected internal ILogger Logger;
 
         protected WriteOperationBase(ProviderContext connection, ILogger logger)
         {
-            j = connection;
-            asd = logger;
+            Context = connection;
+            Logger = logger;
         }
 
-        protected internal ProviderContext SchemaManager { get { return j; } }
+        protected internal ProviderContext SchemaManager { get { return Context; } }
 
         public abstract OperationResult Execute(IResultSet resultSet, SqlTable table, ColumnInfo[] columns, OperationRequest request);
 
         protected internal abstract string BuildStatement(SqlTable sqlTable, ColumnInfo[] columns);
 
-        protected internal DbCommand by(SqlTable table, ColumnInfo[] columns, out DataTable rows)
+        protected internal DbCommand BuildCommand(SqlTable table, ColumnInfo[] columns, out DataTable rows)
         {
-            DbCommand command = j.CreateCommand(BuildStatement(table, columns));
+            DbCommand command = Context.CreateCommand(BuildStatement(table, columns));
             rows = new DataTable();
             for (int i = 0; i < columns.Length; i++)
             {
@@ -307,12 +307,12 @@ namespace Twitter.Connector
             return command;
         }
 
-        protected internal OperationResult J(DbCommand command, DataTable rows, IResultSet resultSet, ColumnInfo[] columns, OperationRequest request)
+        protected internal OperationResult WriteRows(DbCommand command, DataTable rows, IResultSet resultSet, ColumnInfo[] columns, OperationRequest request)
         {
             OperationResult result = new OperationResult();
-            bool own = request.N > 0 && !j.InTransaction();
+            bool own = request.N > 0 && !Context.InTransaction();
             if (own)
-                j.BeginTransaction();
+                Context.BeginTransaction();
             try
             {
                 object[] values = new object[rows.Columns.Count];
@@ -323,23 +323,23 @@ namespace Twitter.Connector
                         values[i] = resultSet.GetValue(i) ?? DBNull.Value;
                         command.Parameters[i].Value = values[i];
                     }
-                    command.Transaction = j.CurrentTransaction();
+                    command.Transaction = Context.CurrentTransaction();
                     command.ExecuteNonQuery();
                     rows.Rows.Add(values);
                     result.b++;
                     if (own && result.b % request.N == 0)
                     {
-                        j.CommitTransaction();
-                        j.BeginTransaction();
+                        Context.CommitTransaction();
+                        Context.BeginTransaction();
                     }
                 }
                 if (own)
-                    j.CommitTransaction();
+                    Context.CommitTransaction();
             }
             catch
             {
                 if (own)
-                    j.RollbackTransaction();
+                    Context.RollbackTransaction();
                 throw;
             }
             return result;

@@ -18,18 +18,18 @@ namespace Twitter.Connector
             try {
                 // Holds the connection's lock from building the command to the last row so no
                 // other operation interleaves with the deletes.
-                lock (j.U()) {
-                    dbCommand = by(table, resultSet.GetMetadata(), out DataTable dataTable);
+                lock (Context.U()) {
+                    dbCommand = BuildCommand(table, resultSet.GetMetadata(), out DataTable dataTable);
                     // Works on a copy of the request, so clamping a negative value to 0 does not
                     // change the caller's request.
                     OperationRequest options = request.f();
                     if (options.N < 0)
                         options.N = 0;
                     try {
-                        j.te(table);
-                        obj = J(dbCommand, dataTable, resultSet, columns, options);
+                        Context.te(table);
+                        obj = WriteRows(dbCommand, dataTable, resultSet, columns, options);
                     } finally {
-                        j.ty(table);
+                        Context.ty(table);
                     }
                 }
             } finally {
@@ -56,7 +56,7 @@ namespace Twitter.Connector
             SqlDeleteStatement sqlDeleteStatement = new SqlDeleteStatement(null);
             sqlDeleteStatement.SetTable(sqlTable);
             sqlDeleteStatement.SetCriteria(sqlConditionNode);
-            return j.tD(sqlDeleteStatement);
+            return Context.tD(sqlDeleteStatement);
         }
     }
 }

@@ -26,17 +26,17 @@ namespace Twitter.Connector
                     tempTable = "cdata_temporary_table";
                 SqlTable temporaryTable = new SqlTable(table.GetCatalog(), table.GetSchema(), table.GetName() + "_" + tempTable);
                 try {
-                    if (asd != null) {
-                        asd.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "Begin to transfer rows into the table {0}.", table.GetFullName('[', ']'));
+                    if (Logger != null) {
+                        Logger.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "Begin to transfer rows into the table {0}.", table.GetFullName('[', ']'));
                     }
 
                     // All table work for this operation holds the connection's lock, so staging,
                     // moving and dropping are not interleaved with other writers on it.
-                    lock (j.U()) {
+                    lock (Context.U()) {
                         // Always recreates the staging table, so rows left behind by an earlier
                         // failed run are not carried into this batch.
                         temporaryTable = E(temporaryTable, resultSet.GetMetadata(), true);
-                        dbCommand = by(temporaryTable, resultSet.GetMetadata(), out System.Data.DataTable dataTable);
+                        dbCommand = BuildCommand(temporaryTable, resultSet.GetMetadata(), out System.Data.DataTable dataTable);
 
                         // Works on a copy of the request so clamping the value below does not
                         // change the caller's request.
@@ -46,14 +46,14 @@ namespace Twitter.Connector
                         // The call on line 42 runs in a finally block so it is paired with the one
                         // on line 39 even when inserting rows throws.
                         try {
-                            j.te(temporaryTable);
-                            obj = J(dbCommand, dataTable, resultSet, columns, options);
+                            Context.te(temporaryTable);
+                            obj = WriteRows(dbCommand, dataTable, resultSet, columns, options);
                         } finally {
-                            j.ty(temporaryTable);
+                            Context.ty(temporaryTable);
                         }
 
-                        if (asd != null) {
-                            asd.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "{0} row(s) is inserted into the temporary table {1}",
+                        if (Logger != null) {
+                            Logger.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "{0} row(s) is inserted into the temporary table {1}",
                                 obj == null ? "0" : obj.b + "", temporaryTable.GetFullName('[', ']'));
                         }
 
@@ -61,29 +61,29 @@ namespace Twitter.Connector
                         // skips this and the target is left untouched.
                         Y(temporaryTable, table, resultSet.GetMetadata(), request);
 
-                        if (asd != null) {
-                            asd.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "{0} row(s) is inserted into the table {1}.",
+                        if (Logger != null) {
+                            Logger.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "{0} row(s) is inserted into the table {1}.",
                                 obj == null ? "0" : obj.b + "", table.GetFullName('[', ']'));
                         }
                         // A failed drop of the staging table is only logged, because the rows are
                         // already in the target and the call should still succeed.
                         if (temporaryTable != null) {
                             try {
-                                TableCommands.V(j, temporaryTable);
-                                if (asd != null) {
-                                    asd.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "The temporary table {0} is deleted.", temporaryTable.GetFullName('[', ']'));
+                                TableCommands.V(Context, temporaryTable);
+                                if (Logger != null) {
+                                    Logger.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "The temporary table {0} is deleted.", temporaryTable.GetFullName('[', ']'));
                                 }
                             } catch(System.Exception e2) {
-                                if (asd != null) {
-                                    asd.Log(ProviderContext.aqx, "[Insert Temporary Table Mode] ", "Unable to delete the temporary table: {0}. Error: {1}",
+                                if (Logger != null) {
+                                    Logger.Log(ProviderContext.aqx, "[Insert Temporary Table Mode] ", "Unable to delete the temporary table: {0}. Error: {1}",
                                         temporaryTable.GetFullName('[', ']'), StringHelper.GetMessage(e2));
                                 }
                             }
                         }
                     }
                 } catch (System.Exception e) {
-                    if (asd != null)
-                        asd.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "Unable to transfer rows. " + StringHelper.GetMessage(e));
+                    if (Logger != null)
+                        Logger.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "Unable to transfer rows. " + StringHelper.GetMessage(e));
                     throw;
                 }
             } finally {
@@ -105,7 +105,7 @@ namespace Twitter.Connector
             SqlInsertStatement sqlInsertStatement = new SqlInsertStatement(null);
             sqlInsertStatement.SetTable(sqlTable);
             sqlInsertStatement.SetColumns(sqlCollection);
-            return j.tD(sqlInsertStatement);
+            return Context.tD(sqlInsertStatement);
         }
 
         /// <summary>
@@ -117,19 +117,19 @@ namespace Twitter.Connector
             SqlTable result;
             if (createAlways) {
                 try {
-                    TableCommands.V(j, table);
-                    if (asd != null) {
-                        asd.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "The temporary table {0} was dropped.", table.GetFullName('[', ']'));
+                    TableCommands.V(Context, table);
+                    if (Logger != null) {
+                        Logger.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "The temporary table {0} was dropped.", table.GetFullName('[', ']'));
                     }
                 } catch (System.Exception) {
-                    if (asd != null) {
-                        asd.Log(ProviderContext.aqx, "[Insert Temporary Table Mode] ", "Unable to drop the temporary table {0}.", table.GetFullName('[', ']'));
+                    if (Logger != null) {
+                        Logger.Log(ProviderContext.aqx, "[Insert Temporary Table Mode] ", "Unable to drop the temporary table {0}.", table.GetFullName('[', ']'));
                     }
                 }
             }
             SchemaManager.p(table, columns);
-            if (asd != null) {
-                asd.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "The temporary table {0} was created.", table.GetFullName('[', ']'));
+            if (Logger != null) {
+                Logger.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "The temporary table {0} was created.", table.GetFullName('[', ']'));
             }
             result = table;
             return result;
@@ -142,13 +142,13 @@ namespace Twitter.Connector
         private void Y(SqlTable sqlTable, SqlTable sqlTable2, ColumnInfo[] columnInfoArray, OperationRequest request)
         {
             if (request.bhj) {
-                j.BeginTransaction();
+                Context.BeginTransaction();
             }
             ColumnInfo[] columns;
             // A failed column lookup is treated like a missing target, which leads to the rename
             // path.
             try {
-                columns = j.GetColumns(sqlTable2.GetCatalog(), sqlTable2.GetSchema(), sqlTable2.GetName());
+                columns = Context.GetColumns(sqlTable2.GetCatalog(), sqlTable2.GetSchema(), sqlTable2.GetName());
             } catch (System.Exception) {
                 columns = null;
             }
@@ -157,18 +157,18 @@ namespace Twitter.Connector
 
                 if (flag) {
                     if(request.a(1) && request.J(1)) {
-                        TableCommands.V(j, sqlTable2);
+                        TableCommands.V(Context, sqlTable2);
                         // After the target is dropped it no longer exists, so the rename path
                         // takes over.
                         flag = false;
-                        if (asd != null) {
-                            asd.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "Drop table {0}", sqlTable2.GetFullName('[', ']'));
+                        if (Logger != null) {
+                            Logger.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "Drop table {0}", sqlTable2.GetFullName('[', ']'));
                         }
                     } else {
                         if(request.a(2) && request.S(1)) {
-                            TableCommands.B(j, sqlTable2);
-                            if (asd != null) {
-                                asd.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "Truncate table {0}", sqlTable2.GetFullName('[', ']'));
+                            TableCommands.B(Context, sqlTable2);
+                            if (Logger != null) {
+                                Logger.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "Truncate table {0}", sqlTable2.GetFullName('[', ']'));
                             }
                         }
                     }
@@ -177,29 +177,29 @@ namespace Twitter.Connector
                     if (request.a(1)) {
                         SchemaManager.M(sqlTable2, columnInfoArray, columns, request);
                     }
-                    if (asd != null) {
-                        asd.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "Ensure the schema for the table {0}", sqlTable2.GetFullName('[', ']'));
+                    if (Logger != null) {
+                        Logger.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "Ensure the schema for the table {0}", sqlTable2.GetFullName('[', ']'));
                     }
-                    TableCommands.M(j, sqlTable, sqlTable2);
-                    if (asd != null) {
-                        asd.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "Copy table rows from table {0} to {1}", sqlTable.GetFullName('[', ']'),
+                    TableCommands.M(Context, sqlTable, sqlTable2);
+                    if (Logger != null) {
+                        Logger.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "Copy table rows from table {0} to {1}", sqlTable.GetFullName('[', ']'),
                             sqlTable2.GetFullName('[', ']'));
                     }
                 } else {
-                    TableCommands.V(j, sqlTable, sqlTable2);
-                    if (asd != null) {
-                        asd.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "Rename table {0} to {1}", sqlTable.GetFullName('[', ']'),
+                    TableCommands.V(Context, sqlTable, sqlTable2);
+                    if (Logger != null) {
+                        Logger.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "Rename table {0} to {1}", sqlTable.GetFullName('[', ']'),
                             sqlTable2.GetFullName('[', ']'));
                     }
                 }
                 // With a transaction requested, any failure above rolls back the whole move, then
                 // rethrows.
                 if (request.bhj) {
-                    j.CommitTransaction();
+                    Context.CommitTransaction();
                 }
             } catch (System.Exception) {
                 if (request.bhj) {
-                    j.RollbackTransaction();
+                    Context.RollbackTransaction();
                 }
                 throw;
             }

@@ -19,7 +19,7 @@ namespace Twitter.Connector
         {
             OperationResult obj = new OperationResult();
 
-            lock (j.U()) {
+            lock (Context.U()) {
 
                 string sql = BuildUpdateQuery(table, columns);
 
@@ -50,9 +50,9 @@ namespace Twitter.Connector
 
                 SQLQuery sQLQuery = new SQLQuery(parser, 1);
                 if (request.bhj) {
-                    this.j.BeginTransaction();
+                    this.Context.BeginTransaction();
                 }
-                j.te(table);
+                Context.te(table);
                 try {
                     while(resultSet.Next()) {
                         IResultSet resultSet2 = null;
@@ -70,7 +70,7 @@ namespace Twitter.Connector
                                     value = resultSet.GetValue(num2);
                                 }
                                 parameter.SetValue(value);
-                                if (asd != null) {
+                                if (Logger != null) {
                                     if (builder == null) {
                                         builder = new TextBuilder();
                                     } else {
@@ -85,15 +85,15 @@ namespace Twitter.Connector
                             }
                             // The builder is non-null here whenever the logger is set and there is
                             // at least one parameter.
-                            if (asd != null) {
-                                asd.Log(ProviderContext.o, "", MessageFormatter.E("Prepared Parameters: {0}.", builder.ToString()));
+                            if (Logger != null) {
+                                Logger.Log(ProviderContext.o, "", MessageFormatter.E("Prepared Parameters: {0}.", builder.ToString()));
                             }
-                            resultSet2 = j.ExecuteQuery(sQLQuery, queryParameterCollection, 0);
+                            resultSet2 = Context.ExecuteQuery(sQLQuery, queryParameterCollection, 0);
                             // Counts statements run, not rows the database reports as changed.
                             obj.b++;
                         } catch (System.Exception e) {
-                            if (asd != null) {
-                                asd.Log(2, "", "Updating duplicate row is failed. Error:{0}", StringHelper.GetMessage(e));
+                            if (Logger != null) {
+                                Logger.Log(2, "", "Updating duplicate row is failed. Error:{0}", StringHelper.GetMessage(e));
                             }
                             // The first failing row stops the loop; with a transaction requested,
                             // earlier updates are rolled back below.
@@ -104,16 +104,16 @@ namespace Twitter.Connector
                         }
                     }
                     if (request.bhj) {
-                        this.j.CommitTransaction();
+                        this.Context.CommitTransaction();
                     }
                 } catch (System.Exception) {
                     if (request.bhj) {
-                        this.j.RollbackTransaction();
+                        this.Context.RollbackTransaction();
                     }
                     throw;
                 }
-                if (asd != null) {
-                    asd.Log(5, "", "Updating duplicate row is successful. Effected Row: {0}", obj.b + "");
+                if (Logger != null) {
+                    Logger.Log(5, "", "Updating duplicate row is successful. Effected Row: {0}", obj.b + "");
                 }
             }
             return obj;
