@@ -9,16 +9,17 @@ namespace Twitter.Connector
     /// <summary>
     /// The cache database the cache writers (DeleteRowsOperation, TempTableInsertOperation,
     /// UpdateDuplicateOperation) and the backup strategies write through: an ADO.NET connection of
-    /// the provider a factory makes, in a SQL dialect ("SQLite", "MySQL", ...). Log levels: aqx
-    /// warnings, o progress. U is the lock its writers hold; te and ty bracket the writing of a
-    /// table; tD writes a statement in the dialect; bb creates a table shaped like another; p creates
-    /// a table of given columns and M adds the columns a table lacks; GetColumns reads a table's
+    /// the provider a factory makes, in a SQL dialect ("SQLite", "MySQL", ...). Log levels: LogWarning
+    /// warnings, LogProgress progress. SyncRoot is the lock its writers hold; BeginTable and EndTable
+    /// bracket the writing of a table; ToSql writes a statement in the dialect; CreateTableLike creates
+    /// a table shaped like another; CreateTable creates a table of given columns and AddMissingColumns
+    /// adds the columns a table lacks; GetColumns reads a table's
     /// columns (it fails when there is no such table); ExecuteQuery runs a parsed statement.
     /// </summary>
     internal class ProviderContext
     {
-        public const int aqx = 2;
-        public const int o = 3;
+        public const int LogWarning = 2;
+        public const int LogProgress = 3;
 
         private readonly DbConnection connection;
         private readonly string dialect;
@@ -31,19 +32,19 @@ namespace Twitter.Connector
             connection.ConnectionString = connectionString;
         }
 
-        public object U() { return connection; }
+        public object SyncRoot() { return connection; }
 
         /// <summary>Before a table is written: the connection is opened when it is closed.</summary>
-        public void te(SqlTable table)
+        public void BeginTable(SqlTable table)
         {
             if (connection.State != ConnectionState.Open)
                 connection.Open();
         }
 
         /// <summary>After a table is written: nothing is held for a table, so nothing is released.</summary>
-        public void ty(SqlTable table) { }
+        public void EndTable(SqlTable table) { }
 
-        public string tD(SqlStatement statement)
+        public string ToSql(SqlStatement statement)
         {
             SqlBuilder builder = SqlBuilder.CreateBuilder(dialect.Length == 0 ? null : dialect);
             builder.SetStatement(statement);
@@ -52,7 +53,7 @@ namespace Twitter.Connector
 
         public DbCommand CreateCommand(string sql)
         {
-            te(null);
+            BeginTable(null);
             DbCommand command = connection.CreateCommand();
             command.CommandText = sql;
             command.Transaction = transaction;
@@ -66,7 +67,7 @@ namespace Twitter.Connector
         }
 
         /// <summary>Creates copy shaped like table (no rows), dropping one left behind when asked.</summary>
-        public SqlTable bb(SqlTable table, SqlTable copy, bool dropExisting)
+        public SqlTable CreateTableLike(SqlTable table, SqlTable copy, bool dropExisting)
         {
             if (dropExisting)
                 Execute("DROP TABLE IF EXISTS " + Name(copy));
@@ -75,7 +76,7 @@ namespace Twitter.Connector
         }
 
         /// <summary>Creates a table of the given columns.</summary>
-        public void p(SqlTable table, ColumnInfo[] columns)
+        public void CreateTable(SqlTable table, ColumnInfo[] columns)
         {
             SqlCreateTableStatement create = new SqlCreateTableStatement(null);
             create.SetTable(table);
@@ -83,11 +84,11 @@ namespace Twitter.Connector
             foreach (ColumnInfo column in columns)
                 definitions.Add(Definition(column));
             create.SetColumnDefinition(definitions);
-            Execute(tD(create));
+            Execute(ToSql(create));
         }
 
         /// <summary>Adds to target the columns of the rows that it lacks (by name, without case).</summary>
-        public void M(SqlTable target, ColumnInfo[] columns, ColumnInfo[] existing, OperationRequest request)
+        public void AddMissingColumns(SqlTable target, ColumnInfo[] columns, ColumnInfo[] existing, OperationRequest request)
         {
             HashSet<string> have = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
             foreach (ColumnInfo column in existing)
@@ -116,7 +117,7 @@ namespace Twitter.Connector
         /// <summary>Runs the statement of a query with its parameters; the result set holds no rows.</summary>
         public IResultSet ExecuteQuery(SQLQuery query, QueryParameterCollection parameters, int behavior)
         {
-            using (DbCommand command = CreateCommand(tD(query.GetQuery().GetStatement())))
+            using (DbCommand command = CreateCommand(ToSql(query.GetQuery().GetStatement())))
             {
                 foreach (QueryParameter parameter in parameters)
                 {
@@ -132,7 +133,7 @@ namespace Twitter.Connector
 
         public void BeginTransaction()
         {
-            te(null);
+            BeginTable(null);
             transaction = connection.BeginTransaction();
         }
 

@@ -18,7 +18,7 @@ namespace Twitter.Connector
             try {
                 // Holds the connection's lock from building the command to the last row so no
                 // other operation interleaves with the deletes.
-                lock (Context.U()) {
+                lock (Context.SyncRoot()) {
                     dbCommand = BuildCommand(table, resultSet.GetMetadata(), out DataTable dataTable);
                     // Works on a copy of the request, so clamping a negative value to 0 does not
                     // change the caller's request.
@@ -26,10 +26,10 @@ namespace Twitter.Connector
                     if (options.N < 0)
                         options.N = 0;
                     try {
-                        Context.te(table);
+                        Context.BeginTable(table);
                         obj = WriteRows(dbCommand, dataTable, resultSet, columns, options);
                     } finally {
-                        Context.ty(table);
+                        Context.EndTable(table);
                     }
                 }
             } finally {
@@ -56,7 +56,7 @@ namespace Twitter.Connector
             SqlDeleteStatement sqlDeleteStatement = new SqlDeleteStatement(null);
             sqlDeleteStatement.SetTable(sqlTable);
             sqlDeleteStatement.SetCriteria(sqlConditionNode);
-            return Context.tD(sqlDeleteStatement);
+            return Context.ToSql(sqlDeleteStatement);
         }
     }
 }

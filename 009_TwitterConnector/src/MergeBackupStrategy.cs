@@ -22,7 +22,7 @@ namespace Twitter.Connector
             try {
                 // The returned table replaces the computed name and is the one rows are merged
                 // into.
-                sqlTable2 = Context.bb(sqlTable, sqlTable2, true);
+                sqlTable2 = Context.CreateTableLike(sqlTable, sqlTable2, true);
             } catch (System.Exception e2) {
                 if (Logger != null) {
                     Logger.Log(2, "", "Unable to create the backup table of the '{0}' for backup. Error: {1}", sqlTable.GetFullName(), StringHelper.GetMessage(e2));

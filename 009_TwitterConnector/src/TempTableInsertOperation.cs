@@ -27,12 +27,12 @@ namespace Twitter.Connector
                 SqlTable temporaryTable = new SqlTable(table.GetCatalog(), table.GetSchema(), table.GetName() + "_" + tempTable);
                 try {
                     if (Logger != null) {
-                        Logger.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "Begin to transfer rows into the table {0}.", table.GetFullName('[', ']'));
+                        Logger.Log(ProviderContext.LogProgress, "[Insert Temporary Table Mode] ", "Begin to transfer rows into the table {0}.", table.GetFullName('[', ']'));
                     }
 
                     // All table work for this operation holds the connection's lock, so staging,
                     // moving and dropping are not interleaved with other writers on it.
-                    lock (Context.U()) {
+                    lock (Context.SyncRoot()) {
                         // Always recreates the staging table, so rows left behind by an earlier
                         // failed run are not carried into this batch.
                         temporaryTable = E(temporaryTable, resultSet.GetMetadata(), true);
@@ -46,14 +46,14 @@ namespace Twitter.Connector
                         // The call on line 42 runs in a finally block so it is paired with the one
                         // on line 39 even when inserting rows throws.
                         try {
-                            Context.te(temporaryTable);
+                            Context.BeginTable(temporaryTable);
                             obj = WriteRows(dbCommand, dataTable, resultSet, columns, options);
                         } finally {
-                            Context.ty(temporaryTable);
+                            Context.EndTable(temporaryTable);
                         }
 
                         if (Logger != null) {
-                            Logger.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "{0} row(s) is inserted into the temporary table {1}",
+                            Logger.Log(ProviderContext.LogProgress, "[Insert Temporary Table Mode] ", "{0} row(s) is inserted into the temporary table {1}",
                                 obj == null ? "0" : obj.b + "", temporaryTable.GetFullName('[', ']'));
                         }
 
@@ -62,7 +62,7 @@ namespace Twitter.Connector
                         Y(temporaryTable, table, resultSet.GetMetadata(), request);
 
                         if (Logger != null) {
-                            Logger.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "{0} row(s) is inserted into the table {1}.",
+                            Logger.Log(ProviderContext.LogProgress, "[Insert Temporary Table Mode] ", "{0} row(s) is inserted into the table {1}.",
                                 obj == null ? "0" : obj.b + "", table.GetFullName('[', ']'));
                         }
                         // A failed drop of the staging table is only logged, because the rows are
@@ -71,11 +71,11 @@ namespace Twitter.Connector
                             try {
                                 TableCommands.V(Context, temporaryTable);
                                 if (Logger != null) {
-                                    Logger.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "The temporary table {0} is deleted.", temporaryTable.GetFullName('[', ']'));
+                                    Logger.Log(ProviderContext.LogProgress, "[Insert Temporary Table Mode] ", "The temporary table {0} is deleted.", temporaryTable.GetFullName('[', ']'));
                                 }
                             } catch(System.Exception e2) {
                                 if (Logger != null) {
-                                    Logger.Log(ProviderContext.aqx, "[Insert Temporary Table Mode] ", "Unable to delete the temporary table: {0}. Error: {1}",
+                                    Logger.Log(ProviderContext.LogWarning, "[Insert Temporary Table Mode] ", "Unable to delete the temporary table: {0}. Error: {1}",
                                         temporaryTable.GetFullName('[', ']'), StringHelper.GetMessage(e2));
                                 }
                             }
@@ -83,7 +83,7 @@ namespace Twitter.Connector
                     }
                 } catch (System.Exception e) {
                     if (Logger != null)
-                        Logger.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "Unable to transfer rows. " + StringHelper.GetMessage(e));
+                        Logger.Log(ProviderContext.LogProgress, "[Insert Temporary Table Mode] ", "Unable to transfer rows. " + StringHelper.GetMessage(e));
                     throw;
                 }
             } finally {
@@ -105,7 +105,7 @@ namespace Twitter.Connector
             SqlInsertStatement sqlInsertStatement = new SqlInsertStatement(null);
             sqlInsertStatement.SetTable(sqlTable);
             sqlInsertStatement.SetColumns(sqlCollection);
-            return Context.tD(sqlInsertStatement);
+            return Context.ToSql(sqlInsertStatement);
         }
 
         /// <summary>
@@ -119,17 +119,17 @@ namespace Twitter.Connector
                 try {
                     TableCommands.V(Context, table);
                     if (Logger != null) {
-                        Logger.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "The temporary table {0} was dropped.", table.GetFullName('[', ']'));
+                        Logger.Log(ProviderContext.LogProgress, "[Insert Temporary Table Mode] ", "The temporary table {0} was dropped.", table.GetFullName('[', ']'));
                     }
                 } catch (System.Exception) {
                     if (Logger != null) {
-                        Logger.Log(ProviderContext.aqx, "[Insert Temporary Table Mode] ", "Unable to drop the temporary table {0}.", table.GetFullName('[', ']'));
+                        Logger.Log(ProviderContext.LogWarning, "[Insert Temporary Table Mode] ", "Unable to drop the temporary table {0}.", table.GetFullName('[', ']'));
                     }
                 }
             }
-            SchemaManager.p(table, columns);
+            SchemaManager.CreateTable(table, columns);
             if (Logger != null) {
-                Logger.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "The temporary table {0} was created.", table.GetFullName('[', ']'));
+                Logger.Log(ProviderContext.LogProgress, "[Insert Temporary Table Mode] ", "The temporary table {0} was created.", table.GetFullName('[', ']'));
             }
             result = table;
             return result;
@@ -162,33 +162,33 @@ namespace Twitter.Connector
                         // takes over.
                         flag = false;
                         if (Logger != null) {
-                            Logger.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "Drop table {0}", sqlTable2.GetFullName('[', ']'));
+                            Logger.Log(ProviderContext.LogProgress, "[Insert Temporary Table Mode] ", "Drop table {0}", sqlTable2.GetFullName('[', ']'));
                         }
                     } else {
                         if(request.a(2) && request.S(1)) {
                             TableCommands.B(Context, sqlTable2);
                             if (Logger != null) {
-                                Logger.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "Truncate table {0}", sqlTable2.GetFullName('[', ']'));
+                                Logger.Log(ProviderContext.LogProgress, "[Insert Temporary Table Mode] ", "Truncate table {0}", sqlTable2.GetFullName('[', ']'));
                             }
                         }
                     }
                 }
                 if (flag) {
                     if (request.a(1)) {
-                        SchemaManager.M(sqlTable2, columnInfoArray, columns, request);
+                        SchemaManager.AddMissingColumns(sqlTable2, columnInfoArray, columns, request);
                     }
                     if (Logger != null) {
-                        Logger.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "Ensure the schema for the table {0}", sqlTable2.GetFullName('[', ']'));
+                        Logger.Log(ProviderContext.LogProgress, "[Insert Temporary Table Mode] ", "Ensure the schema for the table {0}", sqlTable2.GetFullName('[', ']'));
                     }
                     TableCommands.M(Context, sqlTable, sqlTable2);
                     if (Logger != null) {
-                        Logger.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "Copy table rows from table {0} to {1}", sqlTable.GetFullName('[', ']'),
+                        Logger.Log(ProviderContext.LogProgress, "[Insert Temporary Table Mode] ", "Copy table rows from table {0} to {1}", sqlTable.GetFullName('[', ']'),
                             sqlTable2.GetFullName('[', ']'));
                     }
                 } else {
                     TableCommands.V(Context, sqlTable, sqlTable2);
                     if (Logger != null) {
-                        Logger.Log(ProviderContext.o, "[Insert Temporary Table Mode] ", "Rename table {0} to {1}", sqlTable.GetFullName('[', ']'),
+                        Logger.Log(ProviderContext.LogProgress, "[Insert Temporary Table Mode] ", "Rename table {0} to {1}", sqlTable.GetFullName('[', ']'),
                             sqlTable2.GetFullName('[', ']'));
                     }
                 }

@@ -19,7 +19,7 @@ namespace Twitter.Connector
         {
             OperationResult obj = new OperationResult();
 
-            lock (Context.U()) {
+            lock (Context.SyncRoot()) {
 
                 string sql = BuildUpdateQuery(table, columns);
 
@@ -52,7 +52,7 @@ namespace Twitter.Connector
                 if (request.bhj) {
                     this.Context.BeginTransaction();
                 }
-                Context.te(table);
+                Context.BeginTable(table);
                 try {
                     while(resultSet.Next()) {
                         IResultSet resultSet2 = null;
@@ -86,7 +86,7 @@ namespace Twitter.Connector
                             // The builder is non-null here whenever the logger is set and there is
                             // at least one parameter.
                             if (Logger != null) {
-                                Logger.Log(ProviderContext.o, "", MessageFormatter.E("Prepared Parameters: {0}.", builder.ToString()));
+                                Logger.Log(ProviderContext.LogProgress, "", MessageFormatter.E("Prepared Parameters: {0}.", builder.ToString()));
                             }
                             resultSet2 = Context.ExecuteQuery(sQLQuery, queryParameterCollection, 0);
                             // Counts statements run, not rows the database reports as changed.
