@@ -39,7 +39,7 @@ namespace Twitter.Connector
             }
             SqlTable sqlTable2 = GetBackupTable(sqlTable);
             try {
-                TableCommands.V(Context, sqlTable2);
+                TableCommands.Drop(Context, sqlTable2);
                 BackupState = OriginalState;
             } catch (System.Exception e2) {
                 if (Logger != null) {

@@ -213,21 +213,21 @@ namespace Twitter.Connector
         }
     }
 
-    /// <summary>The table statements of the cache database: V drops a table (or renames one), M copies the rows of one table into another, B deletes a table's rows.</summary>
+    /// <summary>The table statements of the cache database: Drop drops a table, Rename renames one, CopyRows copies the rows of one table into another, DeleteRows deletes a table's rows.</summary>
     internal static class TableCommands
     {
-        public static void V(ProviderContext context, SqlTable table)
+        public static void Drop(ProviderContext context, SqlTable table)
         {
             context.Execute("DROP TABLE IF EXISTS " + context.Name(table));
         }
 
-        public static void V(ProviderContext context, SqlTable from, SqlTable to)
+        public static void Rename(ProviderContext context, SqlTable from, SqlTable to)
         {
             context.Execute("ALTER TABLE " + context.Name(from) + " RENAME TO " + context.Quote(to.GetName()));
         }
 
         /// <summary>Copies the rows of source into target, column by column of the source.</summary>
-        public static void M(ProviderContext context, SqlTable source, SqlTable target)
+        public static void CopyRows(ProviderContext context, SqlTable source, SqlTable target)
         {
             ColumnInfo[] columns = context.GetColumns(source.GetCatalog(), source.GetSchema(), source.GetName());
             string names = "";
@@ -236,7 +236,7 @@ namespace Twitter.Connector
             context.Execute("INSERT INTO " + context.Name(target) + " (" + names + ") SELECT " + names + " FROM " + context.Name(source));
         }
 
-        public static void B(ProviderContext context, SqlTable table)
+        public static void DeleteRows(ProviderContext context, SqlTable table)
         {
             context.Execute("DELETE FROM " + context.Name(table));
         }

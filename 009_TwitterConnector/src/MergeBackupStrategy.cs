@@ -30,7 +30,7 @@ namespace Twitter.Connector
                 throw;
             }
             try {
-                TableCommands.M(Context, sqlTable, sqlTable2);
+                TableCommands.CopyRows(Context, sqlTable, sqlTable2);
                 // State changes only after the merge succeeds.
                 BackupState = BackedUpState;
             } catch (System.Exception e4) {
@@ -49,7 +49,7 @@ namespace Twitter.Connector
             // Rows are cleared before merging back so the table ends with only the backed-up rows,
             // not a mix.
             try {
-                TableCommands.B(Context, sqlTable);
+                TableCommands.DeleteRows(Context, sqlTable);
             } catch (System.Exception e2) {
                 if (Logger != null) {
                     Logger.Log(2, "", "Unable to clear rows of the original table '{0}'. Error: {1}", sqlTable.GetFullName(), StringHelper.GetMessage(e2));
@@ -58,7 +58,7 @@ namespace Twitter.Connector
             }
             SqlTable sqlTable2 = GetBackupTable(sqlTable);
             try {
-                TableCommands.M(Context, sqlTable2, sqlTable);
+                TableCommands.CopyRows(Context, sqlTable2, sqlTable);
                 // Runs while the state is still backed up, since the drop is skipped in any other
                 // state; a failed drop is only logged and the state is then reset to original.
                 DropBackupTable(sqlTable);

@@ -21,7 +21,7 @@ namespace Twitter.Connector
             // Clears a leftover backup table first; failure is only logged, since it may not
             // exist.
             try {
-                TableCommands.V(Context, sqlTable2);
+                TableCommands.Drop(Context, sqlTable2);
             } catch (System.Exception e5) {
                 if (Logger != null) {
                     Logger.Log(5, "", "Unable to drop the table '{0}' for backup. Error: {1}", sqlTable.GetFullName(), StringHelper.GetMessage(e5));
@@ -30,7 +30,7 @@ namespace Twitter.Connector
             try {
                 // State changes only after the rename succeeds, so a failed rename leaves the
                 // strategy in the original state.
-                TableCommands.V(Context, sqlTable, sqlTable2);
+                TableCommands.Rename(Context, sqlTable, sqlTable2);
                 BackupState = BackedUpState;
             } catch (System.Exception e7) {
                 if (Logger != null) {
@@ -48,7 +48,7 @@ namespace Twitter.Connector
             // The current table must be dropped before the backup can take its name; if the drop
             // fails, restoration stops.
             try {
-                TableCommands.V(Context, sqlTable);
+                TableCommands.Drop(Context, sqlTable);
             } catch (System.Exception e3) {
                 if (Logger != null) {
                     Logger.Log(5, "", "Unable to drop the table '{0}' for restoration. Error: {1}", sqlTable.GetFullName(), StringHelper.GetMessage(e3));
@@ -57,7 +57,7 @@ namespace Twitter.Connector
             }
             SqlTable sqlTable2 = GetBackupTable(sqlTable);
             try {
-                TableCommands.V(Context, sqlTable2, sqlTable);
+                TableCommands.Rename(Context, sqlTable2, sqlTable);
                 // Returning to the original state allows a later backup.
                 BackupState = OriginalState;
             } catch (System.Exception e5) {

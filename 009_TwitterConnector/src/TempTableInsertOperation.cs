@@ -69,7 +69,7 @@ namespace Twitter.Connector
                         // already in the target and the call should still succeed.
                         if (temporaryTable != null) {
                             try {
-                                TableCommands.V(Context, temporaryTable);
+                                TableCommands.Drop(Context, temporaryTable);
                                 if (Logger != null) {
                                     Logger.Log(ProviderContext.LogProgress, "[Insert Temporary Table Mode] ", "The temporary table {0} is deleted.", temporaryTable.GetFullName('[', ']'));
                                 }
@@ -117,7 +117,7 @@ namespace Twitter.Connector
             SqlTable result;
             if (createAlways) {
                 try {
-                    TableCommands.V(Context, table);
+                    TableCommands.Drop(Context, table);
                     if (Logger != null) {
                         Logger.Log(ProviderContext.LogProgress, "[Insert Temporary Table Mode] ", "The temporary table {0} was dropped.", table.GetFullName('[', ']'));
                     }
@@ -157,7 +157,7 @@ namespace Twitter.Connector
 
                 if (flag) {
                     if(request.a(1) && request.J(1)) {
-                        TableCommands.V(Context, sqlTable2);
+                        TableCommands.Drop(Context, sqlTable2);
                         // After the target is dropped it no longer exists, so the rename path
                         // takes over.
                         flag = false;
@@ -166,7 +166,7 @@ namespace Twitter.Connector
                         }
                     } else {
                         if(request.a(2) && request.S(1)) {
-                            TableCommands.B(Context, sqlTable2);
+                            TableCommands.DeleteRows(Context, sqlTable2);
                             if (Logger != null) {
                                 Logger.Log(ProviderContext.LogProgress, "[Insert Temporary Table Mode] ", "Truncate table {0}", sqlTable2.GetFullName('[', ']'));
                             }
@@ -180,13 +180,13 @@ namespace Twitter.Connector
                     if (Logger != null) {
                         Logger.Log(ProviderContext.LogProgress, "[Insert Temporary Table Mode] ", "Ensure the schema for the table {0}", sqlTable2.GetFullName('[', ']'));
                     }
-                    TableCommands.M(Context, sqlTable, sqlTable2);
+                    TableCommands.CopyRows(Context, sqlTable, sqlTable2);
                     if (Logger != null) {
                         Logger.Log(ProviderContext.LogProgress, "[Insert Temporary Table Mode] ", "Copy table rows from table {0} to {1}", sqlTable.GetFullName('[', ']'),
                             sqlTable2.GetFullName('[', ']'));
                     }
                 } else {
-                    TableCommands.V(Context, sqlTable, sqlTable2);
+                    TableCommands.Rename(Context, sqlTable, sqlTable2);
                     if (Logger != null) {
                         Logger.Log(ProviderContext.LogProgress, "[Insert Temporary Table Mode] ", "Rename table {0} to {1}", sqlTable.GetFullName('[', ']'),
                             sqlTable2.GetFullName('[', ']'));
