@@ -243,30 +243,30 @@ namespace Twitter.Connector
     }
 
     /// <summary>
-    /// What a cache writer is told: rows per transaction (N, 0 for none), the staging table suffix
-    /// (bhl), one transaction around moving the rows into the table (bhj); what the write may
-    /// change (a: 1 the table's schema, 2 its rows), whether the table is dropped first (J: 1) and
-    /// whether its rows are deleted first (S: 1); f is a copy.
+    /// What a cache writer is told: rows per transaction (0 for none), the staging table suffix,
+    /// one transaction around moving the rows into the table; what the write may change
+    /// (MayChange: 1 the table's schema, 2 its rows), whether the table is dropped first
+    /// (DropsFirst: 1) and whether its rows are deleted first (ClearsFirst: 1); Copy is a copy.
     /// </summary>
     internal sealed class OperationRequest
     {
-        public int N;
-        public string bhl;
-        public bool bhj;
+        public int RowsPerTransaction;
+        public string StagingSuffix;
+        public bool SingleTransaction;
         public int Changes;
         public int Drop;
         public int Clear;
 
-        public bool a(int flag) { return (Changes & flag) != 0; }
-        public bool J(int flag) { return (Drop & flag) != 0; }
-        public bool S(int flag) { return (Clear & flag) != 0; }
-        public OperationRequest f() { return (OperationRequest)MemberwiseClone(); }
+        public bool MayChange(int flag) { return (Changes & flag) != 0; }
+        public bool DropsFirst(int flag) { return (Drop & flag) != 0; }
+        public bool ClearsFirst(int flag) { return (Clear & flag) != 0; }
+        public OperationRequest Copy() { return (OperationRequest)MemberwiseClone(); }
     }
 
-    /// <summary>What a write gave: the rows written (b).</summary>
+    /// <summary>What a write gave: the rows written.</summary>
     internal sealed class OperationResult
     {
-        public int b;
+        public int RowsWritten;
     }
 
     /// <summary>
@@ -311,7 +311,7 @@ namespace Twitter.Connector
         protected internal OperationResult WriteRows(DbCommand command, DataTable rows, IResultSet resultSet, ColumnInfo[] columns, OperationRequest request)
         {
             OperationResult result = new OperationResult();
-            bool own = request.N > 0 && !Context.InTransaction();
+            bool own = request.RowsPerTransaction > 0 && !Context.InTransaction();
             if (own)
                 Context.BeginTransaction();
             try
@@ -327,8 +327,8 @@ namespace Twitter.Connector
                     command.Transaction = Context.CurrentTransaction();
                     command.ExecuteNonQuery();
                     rows.Rows.Add(values);
-                    result.b++;
-                    if (own && result.b % request.N == 0)
+                    result.RowsWritten++;
+                    if (own && result.RowsWritten % request.RowsPerTransaction == 0)
                     {
                         Context.CommitTransaction();
                         Context.BeginTransaction();

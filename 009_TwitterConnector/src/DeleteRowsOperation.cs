@@ -22,9 +22,9 @@ namespace Twitter.Connector
                     dbCommand = BuildCommand(table, resultSet.GetMetadata(), out DataTable dataTable);
                     // Works on a copy of the request, so clamping a negative value to 0 does not
                     // change the caller's request.
-                    OperationRequest options = request.f();
-                    if (options.N < 0)
-                        options.N = 0;
+                    OperationRequest options = request.Copy();
+                    if (options.RowsPerTransaction < 0)
+                        options.RowsPerTransaction = 0;
                     try {
                         Context.BeginTable(table);
                         obj = WriteRows(dbCommand, dataTable, resultSet, columns, options);

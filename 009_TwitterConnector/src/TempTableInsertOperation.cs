@@ -19,7 +19,7 @@ namespace Twitter.Connector
             OperationResult obj = null;
             System.Data.Common.DbCommand dbCommand = null;
             try {
-                string tempTable = request.bhl;
+                string tempTable = request.StagingSuffix;
                 // An empty or missing name falls back to a fixed suffix, giving for table "Tweets"
                 // the staging table "Tweets_cdata_temporary_table".
                 if (StringHelper.IsNullOrEmpty(tempTable))
@@ -40,9 +40,9 @@ namespace Twitter.Connector
 
                         // Works on a copy of the request so clamping the value below does not
                         // change the caller's request.
-                        OperationRequest options = request.f();
-                        if (options.N < 0)
-                            options.N = 0;
+                        OperationRequest options = request.Copy();
+                        if (options.RowsPerTransaction < 0)
+                            options.RowsPerTransaction = 0;
                         // The call on line 42 runs in a finally block so it is paired with the one
                         // on line 39 even when inserting rows throws.
                         try {
@@ -54,7 +54,7 @@ namespace Twitter.Connector
 
                         if (Logger != null) {
                             Logger.Log(ProviderContext.LogProgress, "[Insert Temporary Table Mode] ", "{0} row(s) is inserted into the temporary table {1}",
-                                obj == null ? "0" : obj.b + "", temporaryTable.GetFullName('[', ']'));
+                                obj == null ? "0" : obj.RowsWritten + "", temporaryTable.GetFullName('[', ']'));
                         }
 
                         // Runs only after every row is staged; if any insert failed, the exception
@@ -63,7 +63,7 @@ namespace Twitter.Connector
 
                         if (Logger != null) {
                             Logger.Log(ProviderContext.LogProgress, "[Insert Temporary Table Mode] ", "{0} row(s) is inserted into the table {1}.",
-                                obj == null ? "0" : obj.b + "", table.GetFullName('[', ']'));
+                                obj == null ? "0" : obj.RowsWritten + "", table.GetFullName('[', ']'));
                         }
                         // A failed drop of the staging table is only logged, because the rows are
                         // already in the target and the call should still succeed.
@@ -141,7 +141,7 @@ namespace Twitter.Connector
         /// </summary>
         private void Y(SqlTable sqlTable, SqlTable sqlTable2, ColumnInfo[] columnInfoArray, OperationRequest request)
         {
-            if (request.bhj) {
+            if (request.SingleTransaction) {
                 Context.BeginTransaction();
             }
             ColumnInfo[] columns;
@@ -156,7 +156,7 @@ namespace Twitter.Connector
                 bool flag = columns != null && columns.Length > 0;
 
                 if (flag) {
-                    if(request.a(1) && request.J(1)) {
+                    if(request.MayChange(1) && request.DropsFirst(1)) {
                         TableCommands.Drop(Context, sqlTable2);
                         // After the target is dropped it no longer exists, so the rename path
                         // takes over.
@@ -165,7 +165,7 @@ namespace Twitter.Connector
                             Logger.Log(ProviderContext.LogProgress, "[Insert Temporary Table Mode] ", "Drop table {0}", sqlTable2.GetFullName('[', ']'));
                         }
                     } else {
-                        if(request.a(2) && request.S(1)) {
+                        if(request.MayChange(2) && request.ClearsFirst(1)) {
                             TableCommands.DeleteRows(Context, sqlTable2);
                             if (Logger != null) {
                                 Logger.Log(ProviderContext.LogProgress, "[Insert Temporary Table Mode] ", "Truncate table {0}", sqlTable2.GetFullName('[', ']'));
@@ -174,7 +174,7 @@ namespace Twitter.Connector
                     }
                 }
                 if (flag) {
-                    if (request.a(1)) {
+                    if (request.MayChange(1)) {
                         SchemaManager.AddMissingColumns(sqlTable2, columnInfoArray, columns, request);
                     }
                     if (Logger != null) {
@@ -194,11 +194,11 @@ namespace Twitter.Connector
                 }
                 // With a transaction requested, any failure above rolls back the whole move, then
                 // rethrows.
-                if (request.bhj) {
+                if (request.SingleTransaction) {
                     Context.CommitTransaction();
                 }
             } catch (System.Exception) {
-                if (request.bhj) {
+                if (request.SingleTransaction) {
                     Context.RollbackTransaction();
                 }
                 throw;

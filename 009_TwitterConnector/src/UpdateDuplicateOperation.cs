@@ -49,7 +49,7 @@ namespace Twitter.Connector
                 }
 
                 SQLQuery sQLQuery = new SQLQuery(parser, 1);
-                if (request.bhj) {
+                if (request.SingleTransaction) {
                     this.Context.BeginTransaction();
                 }
                 Context.BeginTable(table);
@@ -90,7 +90,7 @@ namespace Twitter.Connector
                             }
                             resultSet2 = Context.ExecuteQuery(sQLQuery, queryParameterCollection, 0);
                             // Counts statements run, not rows the database reports as changed.
-                            obj.b++;
+                            obj.RowsWritten++;
                         } catch (System.Exception e) {
                             if (Logger != null) {
                                 Logger.Log(2, "", "Updating duplicate row is failed. Error:{0}", StringHelper.GetMessage(e));
@@ -103,17 +103,17 @@ namespace Twitter.Connector
                                 resultSet2.Close();
                         }
                     }
-                    if (request.bhj) {
+                    if (request.SingleTransaction) {
                         this.Context.CommitTransaction();
                     }
                 } catch (System.Exception) {
-                    if (request.bhj) {
+                    if (request.SingleTransaction) {
                         this.Context.RollbackTransaction();
                     }
                     throw;
                 }
                 if (Logger != null) {
-                    Logger.Log(5, "", "Updating duplicate row is successful. Effected Row: {0}", obj.b + "");
+                    Logger.Log(5, "", "Updating duplicate row is successful. Effected Row: {0}", obj.RowsWritten + "");
                 }
             }
             return obj;
