@@ -24,7 +24,7 @@ namespace Twitter.Connector
         /// Gets an access token for the user and password of the context (xAuth) and keeps it on
         /// the settings, which then sign the following requests.
         /// </summary>
-        public static void f(OAuthSettings settings, IOperationContext context, bool sign)
+        public static void GetXAuthToken(OAuthSettings settings, IOperationContext context, bool sign)
         {
             TwitterConnector connector = (TwitterConnector)settings;
             connector.Callback("");
@@ -42,7 +42,7 @@ namespace Twitter.Connector
         /// the verifier of the context (or, without a request token, for user and password); with
         /// OAuthVersion "2.0", the client-credentials grant.
         /// </summary>
-        public static void q(OAuthSettings settings, IOperationContext context, bool sign, int mode)
+        public static void RunExchange(OAuthSettings settings, IOperationContext context, bool sign, int mode)
         {
             TwitterConnector connector = (TwitterConnector)settings;
             try
@@ -61,7 +61,7 @@ namespace Twitter.Connector
                 }
                 if (StringHelper.IsNullOrEmpty(connector.Callback()))
                 {
-                    f(settings, context, sign);
+                    GetXAuthToken(settings, context, sign);
                     return;
                 }
                 connector.Source(StringHelper.IfEmpty(context.GetInput("authkey"), context.GetInput("secret_key")));

@@ -55,7 +55,7 @@ internal class TwitterAuthCommand : ICommand
 
                         try
                         {
-                            OAuthFlow.q((OAuthSettings)connector, context, true, 1);
+                            OAuthFlow.RunExchange((OAuthSettings)connector, context, true, 1);
                         }
                         catch (ConnectorException)
                         {
@@ -85,7 +85,7 @@ internal class TwitterAuthCommand : ICommand
                         }
 
                         connector.Callback(context.GetInput("authtoken"));
-                        OAuthFlow.q((OAuthSettings)connector, context, true, 0);
+                        OAuthFlow.RunExchange((OAuthSettings)connector, context, true, 0);
                     }
                 }
                 else
@@ -96,7 +96,7 @@ internal class TwitterAuthCommand : ICommand
                     parameters.Add("grant_type", "client_credentials");
                     connector.ExtraParameters(parameters);
                     connector.LastError("client_credentials");
-                    OAuthFlow.q((OAuthSettings)connector, context, true, 0);
+                    OAuthFlow.RunExchange((OAuthSettings)connector, context, true, 0);
                 }
 
                 // Client-credentials tokens are passed through StringHelper.UrlDecode before they are

@@ -216,7 +216,7 @@ namespace Twitter.Connector
 					throw ErrorMessages.CreateException("Core", "Either user/password or oauth access token/secret must be specified.", new object[0]);
 				}
 
-				OAuthFlow.f((OAuthSettings)Requester, Connection, true);
+				OAuthFlow.GetXAuthToken((OAuthSettings)Requester, Connection, true);
 			} else{
 				Requester = new TwitterConnector(Connection);
 			}
