@@ -101,7 +101,7 @@ namespace Twitter.Connector
                     this.BaseUri = StringHelper2.Substring(this.BaseUri, 0, x1 + 4) + "/";
                 }
 
-				string db = RequestDatabase.o(SessionFactory.M());
+				string db = RequestDatabase.GetDatabase(SessionFactory.GetCurrent());
 				if (!StringHelper.IsNullOrEmpty(db))
 				{
 					this.BaseUri = this.BaseUri + "@" + db + "/";

@@ -64,7 +64,7 @@ namespace Twitter.Connector
 			bool skip = this.IsScope(8);
 			if (!skip)
 			{
-				QueryResult request = SessionFactory.M();
+				QueryResult request = SessionFactory.GetCurrent();
 				skip = !(request == null);
 				if (!skip)
 				{
@@ -81,13 +81,13 @@ namespace Twitter.Connector
 					this.GetItems().Add("_response", responseItem);
 					CookiesItem cookies = new CookiesItem(this);
 					this.GetItems().Add("_cookies", cookies);
-					skip = request.M() == null;
+					skip = request.GetSession() == null;
 					if (!skip)
 					{
 						SessionItem session = new SessionItem();
 						this.GetItems().Add("_session", session);
 					}
-					Prefixes.l(request.R("~"));
+					Prefixes.l(request.ResolvePath("~"));
 				}
 			}
 			ServerItem server = new ServerItem(this);

@@ -32,8 +32,8 @@ namespace Twitter.Connector
         /// <summary>The address of the script being served: the current request's, or "" without a web host.</summary>
         public static string i()
         {
-            QueryResult request = SessionFactory.M();
-            return request == null ? "" : request.R("~");
+            QueryResult request = SessionFactory.GetCurrent();
+            return request == null ? "" : request.ResolvePath("~");
         }
 
         /// <summary>The name of an item, trimmed; an empty name is refused.</summary>

@@ -335,12 +335,12 @@ namespace Twitter.Connector
         internal string Address = "";
         internal object Session;
 
-        public object M()
+        public object GetSession()
         {
             return Session;
         }
 
-        public string R(string path)
+        public string ResolvePath(string path)
         {
             return path == "~" ? Address : Address + path;
         }
@@ -352,7 +352,7 @@ namespace Twitter.Connector
         [ThreadStatic]
         internal static QueryResult Current;
 
-        public static QueryResult M()
+        public static QueryResult GetCurrent()
         {
             return Current;
         }
@@ -361,7 +361,7 @@ namespace Twitter.Connector
     /// <summary>The database a request names (its "@db" part).</summary>
     internal static class RequestDatabase
     {
-        public static string o(QueryResult request)
+        public static string GetDatabase(QueryResult request)
         {
             if (request == null)
                 return null;
