@@ -133,7 +133,7 @@ namespace Twitter.Connector
 		public void RegisterService(ICommand command, Item input, IStepHandler callback, Item output, Item meta)
 		{
 			ItemAction action = new ServiceAction(command);
-			this.Run(action, input, callback, output, meta, Helpers.S(command));
+			this.Run(action, input, callback, output, meta, Helpers.CommandName(command));
 		}
 		private void Run(ItemAction action, Item input, IStepHandler callback, Item output, Item meta, string name)
 		{
@@ -715,7 +715,7 @@ namespace Twitter.Connector
 						if (!skip)
 						{
 							this.Options.Format = "html";
-							Helpers.N("ex_non_rss", this.Options);
+							Helpers.AddOptions("ex_non_rss", this.Options);
 						}
 						else
 						{
@@ -779,7 +779,7 @@ namespace Twitter.Connector
 														if (!skip)
 														{
 															this.Options.Format = "json";
-															Helpers.N("ex_non_rss", this.Options);
+															Helpers.AddOptions("ex_non_rss", this.Options);
 														}
 														else
 														{
@@ -842,7 +842,7 @@ namespace Twitter.Connector
 																			if (!skip)
 																			{
 																				this.Options.Format = "csv";
-																				Helpers.N("ex_non_rss", this.Options);
+																				Helpers.AddOptions("ex_non_rss", this.Options);
 																			}
 																			else
 																			{
@@ -857,7 +857,7 @@ namespace Twitter.Connector
 																					if (!skip)
 																					{
 																						this.Options.Format = "tsv";
-																						Helpers.N("ex_non_rss", this.Options);
+																						Helpers.AddOptions("ex_non_rss", this.Options);
 																					}
 																					else
 																					{
@@ -905,7 +905,7 @@ namespace Twitter.Connector
 																										{
 																											this.Options.Format = "iqy";
 																											this.Options.Mode = "info";
-																											Helpers.N("ex_non_rss", this.Options);
+																											Helpers.AddOptions("ex_non_rss", this.Options);
 																										}
 																										else
 																										{
@@ -933,7 +933,7 @@ namespace Twitter.Connector
 																														skip = !name.Equals("@fmtoptions");
 																														if (!skip)
 																														{
-																															Helpers.N(value, this.Options);
+																															Helpers.AddOptions(value, this.Options);
 																														}
 																														else
 																														{

@@ -167,7 +167,7 @@ namespace Twitter.Connector
 					}
 				}
 				text.Append("</").Append(GetName()).Append(">");
-				this.operation = new ServiceOperation(GetName(), Helpers.w(this.definition.i.cdl));
+				this.operation = new ServiceOperation(GetName(), Helpers.ScriptName(this.definition.i.cdl));
 				this.operation.Load(text.ToString());
 			}
 			catch (ConnectorException ex)

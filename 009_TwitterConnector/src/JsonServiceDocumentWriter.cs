@@ -18,7 +18,7 @@ namespace Twitter.Connector
 				InitializeService(pResult);
 
 			bool continueOn = pRow == null || StringHelper.IsNullOrEmpty(pRow.GetValue("odata:name"))
-                || Helpers.p(pRow.GetValue("odata:kind"), "FunctionImport");
+                || Helpers.EqualsIgnoreCase(pRow.GetValue("odata:kind"), "FunctionImport");
 			if (!continueOn)
 			{
 				// output comma 

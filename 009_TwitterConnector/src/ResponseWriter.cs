@@ -30,7 +30,7 @@ namespace Twitter.Connector
 				if (!skip)
 				{
 					context.Response.WA(ByteEncoder.GetBytes("ERROR:"));
-					skip = !Helpers.w("prevent_error_details", context.Options);
+					skip = !Helpers.HasOption("prevent_error_details", context.Options);
 					if (!skip)
 					{
 						context.Response.WA(ByteEncoder.GetBytes("Internal Server Error."));

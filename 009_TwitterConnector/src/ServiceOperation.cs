@@ -182,7 +182,7 @@ namespace Twitter.Connector
 			sheet.Append("\n <DocumentProperties xmlns='urn:schemas-microsoft-com:office:office'>");
 			sheet.Append("\n  <Author>MelmeTro Excel Generator</Author>");
 			sheet.Append("\n  <LastAuthor>MelmeTro Excel Generator</LastAuthor>");
-			sheet.Append("\n  <Created>" + Helpers.o() + "</Created>");
+			sheet.Append("\n  <Created>" + Helpers.XmlNow() + "</Created>");
 			sheet.Append("\n  <Company>MelmeTro</Company>");
 			sheet.Append("\n  <Version>12.00</Version>");
 			sheet.Append("\n </DocumentProperties>");
@@ -350,7 +350,7 @@ namespace Twitter.Connector
 			else if(context.Options.Format != null && context.Options.Format.Equals("iqy"))
 			{
 				string format = "@html";
-				if(Helpers.w("ex_non_rss", context.Options))
+				if(Helpers.HasOption("ex_non_rss", context.Options))
 				{
 					format = "@html-x";
 				}
@@ -449,7 +449,7 @@ namespace Twitter.Connector
 					{
 						output.RemoveMatching("*");
 						OperationArgument argument = (OperationArgument)Attributes.Get(i);
-						if(!Helpers.aj(argument.Name, NameFilter))
+						if(!Helpers.MatchesPattern(argument.Name, NameFilter))
 						{
 							continue;
 						}
@@ -492,7 +492,7 @@ namespace Twitter.Connector
 					{
 						output.RemoveMatching("*");
 						OperationArgument argument = (OperationArgument)Inputs.Get(i);
-						if(!Helpers.aj(argument.Name, NameFilter) || dataNames.Contains(argument.Name))
+						if(!Helpers.MatchesPattern(argument.Name, NameFilter) || dataNames.Contains(argument.Name))
 						{
 							continue;
 						}
@@ -542,7 +542,7 @@ namespace Twitter.Connector
 						{
 							output.RemoveMatching("*");
 							OperationArgument argument = (OperationArgument)Outputs.Get(i);
-							if(!Helpers.aj(argument.Name, NameFilter))
+							if(!Helpers.MatchesPattern(argument.Name, NameFilter))
 							{
 								continue;
 							}
@@ -770,7 +770,7 @@ namespace Twitter.Connector
 					}
 					else if(key.StartsWith("value"))
 					{
-						argument.Values = Helpers.ap(value, ",");
+						argument.Values = Helpers.SplitList(value, ",");
 						for(int j = 0; j < argument.Values.Count(); j++)
 						{
 							string allowed = (string)argument.Values.Get(j);
@@ -861,7 +861,7 @@ namespace Twitter.Connector
 					}
 					else if(key.StartsWith("value"))
 					{
-						argument.Values = Helpers.ap(value, ",");
+						argument.Values = Helpers.SplitList(value, ",");
 						for(int j = 0; j < argument.Values.Count(); j++)
 						{
 							string allowed = (string)argument.Values.Get(j);
@@ -1083,10 +1083,10 @@ namespace Twitter.Connector
 			Item postData = context.EnsureItem("_postdata");
 			postData.SetMarked(true);
 			Item pathInfo = new Item("pathinfo_item");
-			bool hasPath = Helpers.aC(meta.GetAttribute("odata:path", false), pathInfo);
+			bool hasPath = Helpers.ReadODataKey(meta.GetAttribute("odata:path", false), pathInfo);
 			if(hasPath)
 			{
-				Helpers.N("FormatAsEntry", context.Options);
+				Helpers.AddOptions("FormatAsEntry", context.Options);
 			}
 			bool isJson = false;
 			string post = meta.GetAttribute("odata:postdata", false);
@@ -1101,9 +1101,9 @@ namespace Twitter.Connector
 			}
 			if(post != null)
 			{
-				Helpers.S(context, postData, post, isJson);
-				Helpers.hp(postData);
-				Helpers.N("FormatAsEntry", context.Options);
+				Helpers.ReadPostedEntry(context, postData, post, isJson);
+				Helpers.MarkRead(postData);
+				Helpers.AddOptions("FormatAsEntry", context.Options);
 			}
 			Item info = new Item("info_item");
 			ItemList keyNames = new ItemList();
@@ -2147,7 +2147,7 @@ namespace Twitter.Connector
 			{
 				return true;
 			}
-			value = Helpers.h(value);
+			value = Helpers.DecodeLower(value);
 			return !value.Contains("<script") && !value.Contains("<iframe");
 		}
 

@@ -18,7 +18,7 @@ namespace Twitter.Connector
         }
 
         /// <summary>Equal without regard to case.</summary>
-        public static bool p(string a, string b)
+        public static bool EqualsIgnoreCase(string a, string b)
         {
             return string.Equals(a, b, StringComparison.OrdinalIgnoreCase);
         }
@@ -60,31 +60,31 @@ namespace Twitter.Connector
         }
 
         /// <summary>The time now, as an XML date.</summary>
-        public static string o()
+        public static string XmlNow()
         {
             return DateTime.UtcNow.ToString("yyyy-MM-dd'T'HH:mm:ss'Z'", CultureInfo.InvariantCulture);
         }
 
         /// <summary>A command's name: its class name.</summary>
-        public static string S(ICommand command)
+        public static string CommandName(ICommand command)
         {
             return command.GetType().Name;
         }
 
         /// <summary>Reads a posted OData entry into the post data item: that is the web host's request reader.</summary>
-        public static void S(ExecutionContext context, Item postData, string post, bool isJson)
+        public static void ReadPostedEntry(ExecutionContext context, Item postData, string post, bool isJson)
         {
             throw new NotSupportedException("Reading a posted " + (isJson ? "JSON" : "Atom") + " entry needs the script server's web host, which is not part of this provider.");
         }
 
         /// <summary>Marks the post data item as read.</summary>
-        public static void hp(Item postData)
+        public static void MarkRead(Item postData)
         {
             postData.SetMarked(true);
         }
 
         /// <summary>Adds the options of a comma-separated list.</summary>
-        public static void N(string options, RequestOptions target)
+        public static void AddOptions(string options, RequestOptions target)
         {
             foreach (string option in (options ?? "").Split(','))
                 if (option.Trim().Length > 0)
@@ -92,13 +92,13 @@ namespace Twitter.Connector
         }
 
         /// <summary>Whether an option is set.</summary>
-        public static bool w(string option, RequestOptions options)
+        public static bool HasOption(string option, RequestOptions options)
         {
             return options.Set.Contains((option ?? "").ToLowerInvariant());
         }
 
         /// <summary>The name of a script: its file name without the extension.</summary>
-        public static string w(string path)
+        public static string ScriptName(string path)
         {
             if (IsNullOrEmpty(path))
                 return "MIRORELOperation";
@@ -106,7 +106,7 @@ namespace Twitter.Connector
         }
 
         /// <summary>Whether a name fits a pattern: * takes any run of characters.</summary>
-        public static bool aj(string name, string pattern)
+        public static bool MatchesPattern(string name, string pattern)
         {
             if (pattern == null || pattern == "*")
                 return true;
@@ -115,7 +115,7 @@ namespace Twitter.Connector
         }
 
         /// <summary>The parts of a list, trimmed.</summary>
-        public static ItemList ap(string value, string separator)
+        public static ItemList SplitList(string value, string separator)
         {
             ItemList parts = new ItemList();
             foreach (string part in StringHelper.Split(value, separator))
@@ -124,7 +124,7 @@ namespace Twitter.Connector
         }
 
         /// <summary>Text with its HTML character references and percent escapes undone, in lower case.</summary>
-        public static string h(string value)
+        public static string DecodeLower(string value)
         {
             string text = System.Net.WebUtility.HtmlDecode(value ?? "");
             try
@@ -141,7 +141,7 @@ namespace Twitter.Connector
         /// Reads the key of an OData path (Table(1) or Table(a='x',b=2)) into pathInfo: a lone key as
         /// _defaultVALUE, named keys under their names. False when the path has no key.
         /// </summary>
-        public static bool aC(string path, Item pathInfo)
+        public static bool ReadODataKey(string path, Item pathInfo)
         {
             if (IsNullOrEmpty(path))
                 return false;

@@ -87,7 +87,7 @@ namespace Twitter.Connector
             List<string> seen = new List<string>();
             foreach (ItemAttribute a in attributes)
             {
-                if (!Helpers.aj(a.Name, pattern) || seen.Contains(a.Name.ToLowerInvariant()))
+                if (!Helpers.MatchesPattern(a.Name, pattern) || seen.Contains(a.Name.ToLowerInvariant()))
                     continue;
                 seen.Add(a.Name.ToLowerInvariant());
                 names.Add(a.Name);
@@ -104,7 +104,7 @@ namespace Twitter.Connector
         /// <summary>Removes the values whose names fit the pattern.</summary>
         public void RemoveMatching(string pattern)
         {
-            attributes.RemoveAll(a => Helpers.aj(a.Name, pattern));
+            attributes.RemoveAll(a => Helpers.MatchesPattern(a.Name, pattern));
         }
 
         /// <summary>Takes every value of another item; replace drops the values of the same names first.</summary>
