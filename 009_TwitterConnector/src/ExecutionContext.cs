@@ -110,14 +110,14 @@ namespace Twitter.Connector
 		}
 		public void AddBinding(Binding binding)
 		{
-			Bindings.Add(Helpers.i(binding.I), binding);
+			Bindings.Add(Helpers.BindingKey(binding.I), binding);
 		}
 		public void RemoveBinding(Binding binding)
 		{
-			bool missing = Bindings.Get(Helpers.i(binding.I)) == null;
+			bool missing = Bindings.Get(Helpers.BindingKey(binding.I)) == null;
 			if (!missing)
 			{
-				Bindings.Remove(Helpers.i(binding.I));
+				Bindings.Remove(Helpers.BindingKey(binding.I));
 			}
 		}
 		public bool IsScope(int scope)
@@ -127,7 +127,7 @@ namespace Twitter.Connector
 		}
 		public void Register(string name, Item input, IStepHandler callback, Item output, Item meta)
 		{
-			ItemAction action = Helpers.o(this, (string)Prefixes.q(), name);
+			ItemAction action = Helpers.ResolveAction(this, (string)Prefixes.q(), name);
 			this.Run(action, input, callback, output, meta, name);
 		}
 		public void RegisterService(ICommand command, Item input, IStepHandler callback, Item output, Item meta)
@@ -306,7 +306,7 @@ namespace Twitter.Connector
 		{
 			try
 			{
-				string key = Helpers.hS(name);
+				string key = Helpers.CheckItemName(name);
 				bool skip = !(key[0] == '_');
 				if (!skip)
 				{
@@ -412,7 +412,7 @@ namespace Twitter.Connector
 		}
 		public Item CreateItem(string name)
 		{
-			string key = Helpers.hS(name);
+			string key = Helpers.CheckItemName(name);
 			Item item = (Item)this.GetItems().Get(key);
 			Item result;
 			bool missing = item == null;
@@ -457,7 +457,7 @@ namespace Twitter.Connector
 		{
 			try
 			{
-				string key = Helpers.hS(name);
+				string key = Helpers.CheckItemName(name);
 				return (Item)this.GetItems().Get(key);
 			}
 			catch (ConnectorException)

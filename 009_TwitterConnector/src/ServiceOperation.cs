@@ -119,7 +119,7 @@ namespace Twitter.Connector
 			{
 				columns = 10;
 			}
-			string url = Helpers.i() + "?" + format;
+			string url = Helpers.ScriptAddress() + "?" + format;
 			string postString = "";
 			bool first = true;
 			ItemList keys = input.GetNames("*");
@@ -265,7 +265,7 @@ namespace Twitter.Connector
 			{
 				title = GetOperationName();
 			}
-			html.Append(HtmlBuilder.B(title));
+			html.Append(HtmlBuilder.PageStart(title));
 			html.Append("<div data-role=\"page\">\n  <div data-role=\"header\">\n");
 			html.Append("    <h1>").Append(title).Append("</h1>\n");
 			html.Append("  </div>\n");
@@ -280,7 +280,7 @@ namespace Twitter.Connector
 				{
 					continue;
 				}
-				string field = HtmlBuilder.i(argument.Name, "id" + i, argument.Style, argument.Default, argument.Description, argument.Values);
+				string field = HtmlBuilder.InputField(argument.Name, "id" + i, argument.Style, argument.Default, argument.Description, argument.Values);
 				if(argument.Required)
 				{
 					required.Append(field);
@@ -290,7 +290,7 @@ namespace Twitter.Connector
 					optional.Append(field);
 				}
 			}
-			html.Append("  <form action=\"").Append(Helpers.i() + "?@phone").Append("\" method=\"post\">\n");
+			html.Append("  <form action=\"").Append(Helpers.ScriptAddress() + "?@phone").Append("\" method=\"post\">\n");
 			if(required.Length() > 0)
 			{
 				html.Append("    <h3>Required Parameters</h3>\n");
@@ -303,7 +303,7 @@ namespace Twitter.Connector
 				html.Append("</div>\n");
 			}
 			html.Append("    <div data-role=\"fieldcontain\">\n      <button type=\"submit\" data-theme=\"a\">Submit</button>\n    </div>\n  </form>\n");
-			html.Append(HtmlBuilder.E());
+			html.Append(HtmlBuilder.PageEnd());
 			return html.ToString();
 		}
 
@@ -606,7 +606,7 @@ namespace Twitter.Connector
 			string icon = "http://www.connector.example/favicon.ico";
 			string titleUrl = "http://www.connector.example";
 			string xml = "";
-			string href = Helpers.i();
+			string href = Helpers.ScriptAddress();
 			href += "?@igoogle";
 			xml += "<?xml version=\"1.0\" encoding=\"UTF-8\" ?>";
 			xml += "\n\t<Module>";
@@ -1263,7 +1263,7 @@ namespace Twitter.Connector
 				}
 				else
 				{
-					string link = Helpers.i() + "?@html";
+					string link = Helpers.ScriptAddress() + "?@html";
 					if(link.Length > 0)
 					{
 						meta.SetAttribute("rss:link", link);
@@ -1471,7 +1471,7 @@ namespace Twitter.Connector
 				}
 				else
 				{
-					string link = Helpers.i() + "?@html";
+					string link = Helpers.ScriptAddress() + "?@html";
 					if(link.Length > 0)
 					{
 						meta.SetAttribute("rss:link", link);

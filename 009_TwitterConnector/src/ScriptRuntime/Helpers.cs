@@ -24,20 +24,20 @@ namespace Twitter.Connector
         }
 
         /// <summary>The key a binding or item name is kept under.</summary>
-        public static string i(string name)
+        public static string BindingKey(string name)
         {
             return (name ?? "").ToLowerInvariant();
         }
 
         /// <summary>The address of the script being served: the current request's, or "" without a web host.</summary>
-        public static string i()
+        public static string ScriptAddress()
         {
             QueryResult request = SessionFactory.GetCurrent();
             return request == null ? "" : request.ResolvePath("~");
         }
 
         /// <summary>The name of an item, trimmed; an empty name is refused.</summary>
-        public static string hS(string name)
+        public static string CheckItemName(string name)
         {
             string key = (name ?? "").Trim();
             if (key.Length == 0)
@@ -46,7 +46,7 @@ namespace Twitter.Connector
         }
 
         /// <summary>What a name stands for: the part's operation registered under it (as a schema script's call finds it).</summary>
-        public static ItemAction o(ExecutionContext context, string prefix, string name)
+        public static ItemAction ResolveAction(ExecutionContext context, string prefix, string name)
         {
             return new ServiceAction(BaseDataAccess.Operation(name));
         }
@@ -291,14 +291,14 @@ namespace Twitter.Connector
     /// <summary>The page around the phone form of an operation (jQuery Mobile markup).</summary>
     internal static class HtmlBuilder
     {
-        public static string B(string title)
+        public static string PageStart(string title)
         {
             return "<!DOCTYPE html>\n<html>\n<head>\n  <title>" + Helpers.EscapeXml(title) + "</title>\n"
                 + "  <meta name=\"viewport\" content=\"width=device-width, initial-scale=1\">\n</head>\n<body>\n";
         }
 
         /// <summary>One input field: a select of the allowed values, else a text box.</summary>
-        public static string i(string name, string id, string style, string defaultValue, string description, ItemList values)
+        public static string InputField(string name, string id, string style, string defaultValue, string description, ItemList values)
         {
             StringBuilder field = new StringBuilder();
             field.Append("    <div data-role=\"fieldcontain\">\n");
@@ -325,7 +325,7 @@ namespace Twitter.Connector
             return field.ToString();
         }
 
-        public static string E()
+        public static string PageEnd()
         {
             return "</div>\n</body>\n</html>\n";
         }
