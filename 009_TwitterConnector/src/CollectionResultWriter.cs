@@ -12,16 +12,16 @@ namespace Twitter.Connector
         {
             base.InitializeEntry(pResultset);
 
-            this.W = false;
+            this.SingleEntry = false;
 
-            this.bmx = "Collection(" + bmu + "." + bmv + "Output)";
+            this.SetPath = "Collection(" + SchemaNamespace + "." + EntitySetName + "Output)";
 
-            if (bmw != null)
+            if (Operation != null)
             {
-                bna.Clear();
-                for (int o = 0; o < bmw.bqx.Count(); o++)
+                Columns.Clear();
+                for (int o = 0; o < Operation.bqx.Count(); o++)
                 {
-                    OperationArgument MT = (OperationArgument)bmw.bqx.Get(o);
+                    OperationArgument MT = (OperationArgument)Operation.bqx.Get(o);
                     string param = MT.Name;
                     string paramValue = MT.Alias;
                     if (StringHelper.IsNullOrEmpty(paramValue))
@@ -30,14 +30,14 @@ namespace Twitter.Connector
                     }
                     string paramType = MT.Type;
 
-                    bna.Add(param.ToLower(), new ODataFeedWriter.FeedColumn(paramValue, paramType));
+                    Columns.Add(param.ToLower(), new ODataFeedWriter.FeedColumn(paramValue, paramType));
                 }
             }
         }
 
         public override void WriteResponseBody(ExecutionContext pResultset)
         {
-            if (!this.l && bmw != null && (bmw.bqx == null || bmw.bqx.Count() == 0) && this.q <= 0)
+            if (!this.ErrorWritten && Operation != null && (Operation.bqx == null || Operation.bqx.Count() == 0) && this.RowsWritten <= 0)
             {
                 Item output = pResultset.GetItem("_response");
                 if (output != null)

@@ -24,8 +24,8 @@ namespace Twitter.Connector
 		{
 			base.InitializeEntry(pResultset);
 
-			entityTypeName = bmu + "."+bmv;
-			entityUri = base.R+bmx;
+			entityTypeName = SchemaNamespace + "."+EntitySetName;
+			entityUri = base.BaseAddress+SetPath;
 		}
 
 		protected internal override bool CanWriteNested()
@@ -66,7 +66,7 @@ namespace Twitter.Connector
 				{
 					F.Append("{\"odata.metadata\":\"");
 				}
-				F.Append(base.R).Append("$metadata#").Append(StringHelper.StripBrackets(bmx)).Append("\",");
+				F.Append(base.BaseAddress).Append("$metadata#").Append(StringHelper.StripBrackets(SetPath)).Append("\",");
 				
 				string inlinecount = "";
 				string count = RequestInput.GetAttribute("odata:return_count", true);
@@ -114,10 +114,10 @@ namespace Twitter.Connector
 		/// </summary>
 		protected internal override void WriteEntry(ExecutionContext pResultset, Item pRow)
 		{
-			q++;
+			RowsWritten++;
             M(pRow);
 
-            if (W)
+            if (SingleEntry)
             {
                 String callback = GetCallback();
                 if (!Helpers.IsNullOrEmpty(callback))
@@ -131,17 +131,17 @@ namespace Twitter.Connector
             }
             F.Append("{");
 
-            if (W)
+            if (SingleEntry)
             {
                 if (this.ODataVersion >= ODataFeedWriter.Version3)
                 {
                     if (this.ODataVersion >= ODataFeedWriter.Version4)
                     {
-                        F.Append("\"@odata.context\":\"").Append(base.R).Append("$metadata#").Append(StringHelper.StripBrackets(bmx)).Append("/$entity\"");
+                        F.Append("\"@odata.context\":\"").Append(base.BaseAddress).Append("$metadata#").Append(StringHelper.StripBrackets(SetPath)).Append("/$entity\"");
                     }
                     else
                     {
-                        F.Append("\"odata.metadata\":\"").Append(base.R).Append("$metadata#").Append(StringHelper.StripBrackets(bmx)).Append("/@Element\"");
+                        F.Append("\"odata.metadata\":\"").Append(base.BaseAddress).Append("$metadata#").Append(StringHelper.StripBrackets(SetPath)).Append("/@Element\"");
                     }
                     this.q();
                 }
@@ -179,7 +179,7 @@ namespace Twitter.Connector
                 }
 
                 // Filter out non select fields
-                StringCollection<String> selectFields = (StringCollection<String>)A.Get(tablename);
+                StringCollection<String> selectFields = (StringCollection<String>)ExpandedFields.Get(tablename);
 
                 int count = StringHelper.ToInt(pRow.GetValue(tablename + "_count"), 0);
                 if (StringHelper.ToInt(reltype) == 1) {
@@ -232,7 +232,7 @@ namespace Twitter.Connector
                             key = "(" + key + ")";
                         }
 
-                        WriteMetadata(base.R + reltable, bmu + "."+reltable,key, bm);
+                        WriteMetadata(base.BaseAddress + reltable, SchemaNamespace + "."+reltable,key, bm);
                         U(bm);
                     }
 
@@ -296,14 +296,14 @@ namespace Twitter.Connector
 			
 			bool foundOne = false;
 			ItemList srsrow = null;
-			Cursor i = (bnc) ? pRow.GetNames(null, false).GetCursor() : bna.GetCursor();
+			Cursor i = (AllColumns) ? pRow.GetNames(null, false).GetCursor() : Columns.GetCursor();
 			while (i.MoveNext())
 			{
 				string key = (string)i.GetCurrent();
 				ODataFeedWriter.FeedColumn kv = p(key);
 
-				string tableName = StringHelper.ToLower(kv.Y);
-				if (base.D.Count() > 0 && !base.D.ContainsKey("*") && !base.D.ContainsKey(tableName))
+				string tableName = StringHelper.ToLower(kv.Name);
+				if (base.ExpandedTables.Count() > 0 && !base.ExpandedTables.ContainsKey("*") && !base.ExpandedTables.ContainsKey(tableName))
 				{
 					// ignore this pair because it's not something that the user has requested
 					// AND, the user has not asked for everything;
@@ -322,10 +322,10 @@ namespace Twitter.Connector
 					this.q();
 				}
 
-				string type = kv.o;
-				if (!bnc)
+				string type = kv.Type;
+				if (!AllColumns)
 				{
-					key = kv.Y;
+					key = kv.Name;
 				}
 				this.q(key, type, (srsrow == null ? null : (string)srsrow.Get(0)));
 
@@ -337,18 +337,18 @@ namespace Twitter.Connector
 				RemoveTrailingComma(F); // clear out the last comma 
 			}
 
-			if (W && this.ODataVersion <= ODataFeedWriter.Version2)
+			if (SingleEntry && this.ODataVersion <= ODataFeedWriter.Version2)
 			{
 				F.Append("}");
 			}
 			F.Append("}");
 
             // Check to see if we need to flush
-            this.j++;
-            if (this.j > 150)
+            this.RowsSinceFlush++;
+            if (this.RowsSinceFlush > 150)
             {
                 WW(pResultset);
-                j = 0;
+                RowsSinceFlush = 0;
             }
             rowCount++;
 		}
@@ -360,7 +360,7 @@ namespace Twitter.Connector
 		{
             if (hasError)
                 return;
-			if (!W)
+			if (!SingleEntry)
 			{
 				if (this.ODataVersion >= ODataFeedWriter.Version3)
 				{
@@ -459,7 +459,7 @@ namespace Twitter.Connector
 			{
 				if (StringHelper.IsNullOrEmpty(uri))
 				{
-					uri = C.ToString();
+					uri = EntryKey.ToString();
 				}
 				output.Append("\"").Append(JsonPayloadWriter.UriPropertyName).Append("\": \"").Append(name).Append(uri).Append("\"");
 			}

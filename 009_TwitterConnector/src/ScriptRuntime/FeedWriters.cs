@@ -6,76 +6,76 @@ using System;
 
 namespace Twitter.Connector
 {
-    /// <summary>Writes the rows of one entity set as an OData feed, or one entry (W).</summary>
+    /// <summary>Writes the rows of one entity set as an OData feed, or one entry (SingleEntry).</summary>
     internal class ODataFeedWriter : BaseHandler, IStepHandler
     {
         /// <summary>A column's output name and its type.</summary>
         internal sealed class FeedColumn
         {
-            internal string Y;
-            internal string o;
+            internal string Name;
+            internal string Type;
 
             public FeedColumn(string name, string type)
             {
-                Y = name;
-                o = type;
+                Name = name;
+                Type = type;
             }
         }
 
         /// <summary>Schema namespace, entity set name and the set's path.</summary>
-        internal string bmu = "Default";
-        internal string bmv = "";
-        internal string bmx = "";
+        internal string SchemaNamespace = "Default";
+        internal string EntitySetName = "";
+        internal string SetPath = "";
         /// <summary>The service's base address (ends in /).</summary>
-        internal string R = "";
+        internal string BaseAddress = "";
         /// <summary>The request's input item (the $-options as odata:*).</summary>
         internal Item RequestInput = new Item();
         /// <summary>One entry rather than a feed.</summary>
-        internal bool W = false;
+        internal bool SingleEntry = false;
         /// <summary>Rows written.</summary>
-        internal int q = 0;
+        internal int RowsWritten = 0;
         /// <summary>Rows since the last flush.</summary>
-        internal int j = 0;
+        internal int RowsSinceFlush = 0;
         /// <summary>An error was written.</summary>
-        internal bool l = false;
-        /// <summary>Every column of a row is written (else only those of bna).</summary>
-        internal bool bnc = true;
+        internal bool ErrorWritten = false;
+        /// <summary>Every column of a row is written (else only those of Columns).</summary>
+        internal bool AllColumns = true;
         /// <summary>The columns to write: name to FeedColumn.</summary>
-        internal ItemBag bna = new ItemBag();
+        internal ItemBag Columns = new ItemBag();
         /// <summary>Selected fields of each expanded table (StringCollection), and the tables asked for.</summary>
-        internal ItemBag A = new ItemBag();
-        internal ItemBag D = new ItemBag();
+        internal ItemBag ExpandedFields = new ItemBag();
+        internal ItemBag ExpandedTables = new ItemBag();
         /// <summary>The key of the current entry, as it follows the set's address.</summary>
-        internal TextBuilder C = new TextBuilder();
+        internal TextBuilder EntryKey = new TextBuilder();
         /// <summary>The operation whose outputs are written (a service operation's result), set by the caller.</summary>
-        internal ServiceOperation bmw = null;
+        internal ServiceOperation Operation = null;
         private bool started = false;
 
         public virtual void InitializeEntry(ExecutionContext context)
         {
             Item output = context.PeekOutput();
             RequestInput = context.GetInput() ?? new Item();
-            R = output.GetValue("odata:link") ?? "";
-            if (R.Length > 0 && !R.EndsWith("/"))
-                R += "/";
+            BaseAddress = output.GetValue("odata:link") ?? "";
+            if (BaseAddress.Length > 0 && !BaseAddress.EndsWith("/"))
+                BaseAddress += "/";
             if (!Helpers.IsNullOrEmpty(output.GetValue("odata:namespace")))
-                bmu = output.GetValue("odata:namespace");
-            bmv = output.GetValue("odata:name") ?? "";
-            bmx = bmv;
-            W = StringHelper2.EqualsIgnoreCase(output.GetValue("odata:entry"), "true");
+                SchemaNamespace = output.GetValue("odata:namespace");
+            EntitySetName = output.GetValue("odata:name") ?? "";
+            SetPath = EntitySetName;
+            SingleEntry = StringHelper2.EqualsIgnoreCase(output.GetValue("odata:entry"), "true");
             ReadVersion(context);
             string select = RequestInput.GetValue("odata:select") ?? "";
             if (select.Length > 0)
             {
-                bnc = false;
+                AllColumns = false;
                 foreach (string column in select.Split(','))
                     if (column.Trim().Length > 0)
-                        bna.Add(column.Trim(), new FeedColumn(column.Trim(), "string"));
+                        Columns.Add(column.Trim(), new FeedColumn(column.Trim(), "string"));
             }
             string expand = RequestInput.GetValue("odata:expand") ?? "";
             foreach (string table in expand.Split(','))
                 if (table.Trim().Length > 0)
-                    D.Add(table.Trim(), table.Trim());
+                    ExpandedTables.Add(table.Trim(), table.Trim());
         }
 
         protected internal virtual bool CanWriteNested()
@@ -86,7 +86,7 @@ namespace Twitter.Connector
         /// <summary>An error: the feed is not ended, the status says so.</summary>
         protected internal virtual void BeginEntry(ExecutionContext context, ConnectorException error)
         {
-            l = true;
+            ErrorWritten = true;
             Item response = context.GetItem("_response");
             if (response != null)
                 response.SetAttribute("statuscode", "500");
@@ -108,7 +108,7 @@ namespace Twitter.Connector
         public virtual void WriteResponseBody(ExecutionContext context)
         {
             Start(context, null);
-            SetStatusCode(context, W && q == 0);
+            SetStatusCode(context, SingleEntry && RowsWritten == 0);
             WriteFeedEnd(context);
         }
 
@@ -122,23 +122,23 @@ namespace Twitter.Connector
         /// <summary>Takes note of the entry's key (odata:key) for its address.</summary>
         protected internal void M(Item row)
         {
-            C = new TextBuilder();
+            EntryKey = new TextBuilder();
             string key = row.GetValue("odata:key");
             if (!Helpers.IsNullOrEmpty(key))
-                C.Append("(").Append(key).Append(")");
+                EntryKey.Append("(").Append(key).Append(")");
         }
 
         /// <summary>The column of a name: its FeedColumn, or the name itself as a string.</summary>
         protected internal FeedColumn p(string name)
         {
-            return (FeedColumn)bna.Get(name) ?? new FeedColumn(name, "string");
+            return (FeedColumn)Columns.Get(name) ?? new FeedColumn(name, "string");
         }
 
         /// <summary>The address of the next page: the set's address with the skip token, or null.</summary>
         protected internal string U(ExecutionContext context)
         {
             string token = context.PeekOutput().GetValue("odata:skiptoken");
-            return Helpers.IsNullOrEmpty(token) ? null : R + bmx + "?$skiptoken=" + Uri.EscapeDataString(token);
+            return Helpers.IsNullOrEmpty(token) ? null : BaseAddress + SetPath + "?$skiptoken=" + Uri.EscapeDataString(token);
         }
 
         private void Start(ExecutionContext context, Item row)
@@ -147,7 +147,7 @@ namespace Twitter.Connector
                 return;
             started = true;
             InitializeEntry(context);
-            if (!W)
+            if (!SingleEntry)
                 WriteFeedStart(context, row);
         }
 
