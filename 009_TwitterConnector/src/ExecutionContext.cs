@@ -48,7 +48,7 @@ namespace Twitter.Connector
 			metas = new ValueStack();
 			this.callbacks = new ValueStack();
 			Prefixes = new ValueStack();
-			Prefixes.l(null);
+			Prefixes.Push(null);
 			Item input = EnsureItem("_input");
 			this.GetItems().Add("_input", input);
 			Item meta = EnsureItem("_meta");
@@ -58,7 +58,7 @@ namespace Twitter.Connector
 			PushInput(output);
 			PushOutput(output);
 			PushMeta(meta);
-			this.callbacks.l(callback);
+			this.callbacks.Push(callback);
 			Item self = new CallbackItem(this);
 			this.GetItems().Add("_", self);
 			bool skip = this.IsScope(8);
@@ -68,7 +68,7 @@ namespace Twitter.Connector
 				skip = !(request == null);
 				if (!skip)
 				{
-					Prefixes.l(engine.G());
+					Prefixes.Push(engine.G());
 				}
 				else
 				{
@@ -87,7 +87,7 @@ namespace Twitter.Connector
 						SessionItem session = new SessionItem();
 						this.GetItems().Add("_session", session);
 					}
-					Prefixes.l(request.ResolvePath("~"));
+					Prefixes.Push(request.ResolvePath("~"));
 				}
 			}
 			ServerItem server = new ServerItem(this);
@@ -127,7 +127,7 @@ namespace Twitter.Connector
 		}
 		public void Register(string name, Item input, IStepHandler callback, Item output, Item meta)
 		{
-			ItemAction action = Helpers.ResolveAction(this, (string)Prefixes.q(), name);
+			ItemAction action = Helpers.ResolveAction(this, (string)Prefixes.Peek(), name);
 			this.Run(action, input, callback, output, meta, name);
 		}
 		public void RegisterService(ICommand command, Item input, IStepHandler callback, Item output, Item meta)
@@ -350,7 +350,7 @@ namespace Twitter.Connector
 		}
 		public Item PeekOutput()
 		{
-			Item item = (Item)metas.M(0);
+			Item item = (Item)metas.GetAt(0);
 			return item;
 		}
 		public ItemBag GetItems()
@@ -614,22 +614,22 @@ namespace Twitter.Connector
 		}
 		public IStepHandler GetCallback()
 		{
-			IStepHandler handler = (IStepHandler)this.callbacks.q();
+			IStepHandler handler = (IStepHandler)this.callbacks.Peek();
 			return handler;
 		}
 		public Item GetInput()
 		{
-			Item item = (Item)inputs.q();
+			Item item = (Item)inputs.Peek();
 			return item;
 		}
 		public Item GetMeta()
 		{
-			Item item = (Item)metas.q();
+			Item item = (Item)metas.Peek();
 			return item;
 		}
 		public Item GetOutputItem()
 		{
-			Item item = (Item)outputs.q();
+			Item item = (Item)outputs.Peek();
 			return item;
 		}
 		public IStepHandler PopCallback()
@@ -637,7 +637,7 @@ namespace Twitter.Connector
 			IStepHandler handler;
 			try
 			{
-				handler = (IStepHandler)this.callbacks.B();
+				handler = (IStepHandler)this.callbacks.Pop();
 			}
 			catch (Exception)
 			{
@@ -650,7 +650,7 @@ namespace Twitter.Connector
 			Item item;
 			try
 			{
-				item = (Item)inputs.B();
+				item = (Item)inputs.Pop();
 			}
 			catch (Exception)
 			{
@@ -663,7 +663,7 @@ namespace Twitter.Connector
 			Item item;
 			try
 			{
-				item = (Item)metas.B();
+				item = (Item)metas.Pop();
 			}
 			catch (Exception)
 			{
@@ -676,7 +676,7 @@ namespace Twitter.Connector
 			Item item;
 			try
 			{
-				item = (Item)outputs.B();
+				item = (Item)outputs.Pop();
 			}
 			catch (Exception)
 			{
@@ -1056,11 +1056,11 @@ namespace Twitter.Connector
 		}
 		public void PushCallback(IStepHandler handler)
 		{
-			this.callbacks.l(handler);
+			this.callbacks.Push(handler);
 		}
 		public void PushInput(Item item)
 		{
-			inputs.l(item);
+			inputs.Push(item);
 		}
 		public void InvokeCallback(Item item)
 		{
@@ -1069,20 +1069,20 @@ namespace Twitter.Connector
 		}
 		public void InvokeTopCallback(Item item)
 		{
-			IStepHandler handler = (IStepHandler)this.callbacks.M(0);
+			IStepHandler handler = (IStepHandler)this.callbacks.GetAt(0);
 			handler.Is(this, item);
 		}
 		public void PushMeta(Item item)
 		{
-			metas.l(item);
+			metas.Push(item);
 		}
 		public void PushOutput(Item item)
 		{
-			outputs.l(item);
+			outputs.Push(item);
 		}
 		public void InsertCallback(IStepHandler handler)
 		{
-			this.callbacks.l(handler, 0);
+			this.callbacks.Insert(handler, 0);
 		}
 		public void SetPhase(int phase)
 		{

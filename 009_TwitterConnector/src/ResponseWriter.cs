@@ -13,8 +13,8 @@ namespace Twitter.Connector
 				bool skip = context.Response == null || data == null;
 				if (!skip)
 				{
-					context.Response.WA(data);
-					context.Response.Wv();
+					context.Response.Write(data);
+					context.Response.Flush();
 				}
 			}
 			catch (System.IO.IOException ex)
@@ -29,17 +29,17 @@ namespace Twitter.Connector
 				bool skip = context.Response == null || error == null;
 				if (!skip)
 				{
-					context.Response.WA(ByteEncoder.GetBytes("ERROR:"));
+					context.Response.Write(ByteEncoder.GetBytes("ERROR:"));
 					skip = !Helpers.HasOption("prevent_error_details", context.Options);
 					if (!skip)
 					{
-						context.Response.WA(ByteEncoder.GetBytes("Internal Server Error."));
+						context.Response.Write(ByteEncoder.GetBytes("Internal Server Error."));
 					}
 					else
 					{
-						context.Response.WA(ByteEncoder.GetBytes(ErrorFormatter.GetExceptionMessage(error)));
+						context.Response.Write(ByteEncoder.GetBytes(ErrorFormatter.GetExceptionMessage(error)));
 					}
-					context.Response.Wv();
+					context.Response.Flush();
 				}
 			}
 			catch (System.IO.IOException ex)

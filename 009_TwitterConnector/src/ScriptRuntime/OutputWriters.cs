@@ -47,8 +47,8 @@ namespace Twitter.Connector
                 return;
             if (context.Response != null)
             {
-                context.Response.WA(ByteEncoder.GetBytes(F.ToString()));
-                context.Response.Wv();
+                context.Response.Write(ByteEncoder.GetBytes(F.ToString()));
+                context.Response.Flush();
             }
             else
             {

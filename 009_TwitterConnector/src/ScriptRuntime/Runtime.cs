@@ -11,27 +11,27 @@ using System.Reflection;
 
 namespace Twitter.Connector
 {
-    /// <summary>A stack of values: l pushes (or inserts at an index from the bottom), q peeks, B pops, M reads from the bottom.</summary>
+    /// <summary>A stack of values: Push pushes (Insert inserts at an index from the bottom), Peek peeks, Pop pops, GetAt reads from the bottom.</summary>
     internal sealed class ValueStack
     {
         private readonly List<object> items = new List<object>();
 
-        public void l(object value)
+        public void Push(object value)
         {
             items.Add(value);
         }
 
-        public void l(object value, int index)
+        public void Insert(object value, int index)
         {
             items.Insert(index, value);
         }
 
-        public object q()
+        public object Peek()
         {
             return items.Count == 0 ? null : items[items.Count - 1];
         }
 
-        public object B()
+        public object Pop()
         {
             if (items.Count == 0)
                 throw new InvalidOperationException("The stack is empty.");
@@ -40,13 +40,13 @@ namespace Twitter.Connector
             return value;
         }
 
-        public object M(int index)
+        public object GetAt(int index)
         {
             return items[index];
         }
     }
 
-    /// <summary>A body of bytes: the response a context writes (WA writes, Wv flushes), or a stream read whole.</summary>
+    /// <summary>A body of bytes: the response a context writes (Write writes, Flush flushes), or a stream read whole.</summary>
     internal sealed class BinaryBlob
     {
         private readonly Stream stream;
@@ -61,12 +61,12 @@ namespace Twitter.Connector
             this.stream = stream;
         }
 
-        public void WA(byte[] data)
+        public void Write(byte[] data)
         {
             stream.Write(data, 0, data.Length);
         }
 
-        public void Wv()
+        public void Flush()
         {
             stream.Flush();
         }
