@@ -322,14 +322,14 @@ namespace Twitter.Connector {
                     // Properties named RTK, OAuthClientId or OAuthClientSecret keep their listed
                     // metadata but never get their Value filled in. Other properties get the
                     // current value only when the connection lists them.
-                    for (int i = 0; i < vals.i(); i++) {
-                        var name = StringHelper.ToLower(vals.q(i).GetValue("PropertyName"));
+                    for (int i = 0; i < vals.Count(); i++) {
+                        var name = StringHelper.ToLower(vals.Get(i).GetValue("PropertyName"));
                         // strip RTK or oauth values
                         if (StringHelper2.EqualsIgnoreCase(name, "RTK") || StringHelper2.EqualsIgnoreCase(name, "OAuthClientId") || StringHelper2.EqualsIgnoreCase(name, "OAuthClientSecret")) {
                             continue;
                         }
                         if (propNames.Contains(name)) {
-                            vals.q(i).SetValue("Value", this.connection.GetConnectionProperty(name));
+                            vals.Get(i).SetValue("Value", this.connection.GetConnectionProperty(name));
                         }
                     }
 
@@ -357,15 +357,15 @@ namespace Twitter.Connector {
                             arr.Add("True");
                             arr.Add("True");
                             arr.Add(name);
-                            vals.M(arr.ToArray(), PropertyMetadataCollection.e);
+                            vals.AddRow(arr.ToArray(), PropertyMetadataCollection.AppendMode);
                         }
                     }
 
                     // vals.U() runs after the session rows have been appended, so it covers those
                     // rows too.
-                    vals.U();
+                    vals.SortByPropertyName();
 
-                    rows = vals.w();
+                    rows = vals.GetRows();
                 } else if (StringHelper.EqualsIgnoreCase("sys_sqlinfo", stmt.GetTableName())) {
                     // sys_sqlinfo and sys_options get the raw criteria node because they apply a
                     // simple filter themselves rather than taking values out of it.

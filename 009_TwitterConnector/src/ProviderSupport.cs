@@ -74,11 +74,11 @@ namespace Twitter.Connector
             }
         }
 
-        /// <summary>The mode of M that adds a row at the end.</summary>
-        public const int e = 0;
+        /// <summary>The mode of AddRow that adds a row at the end.</summary>
+        public const int AppendMode = 0;
 
         /// <summary>Adds a row of eleven values.</summary>
-        public void M(string[] values, int mode)
+        public void AddRow(string[] values, int mode)
         {
             RecordAdapter row = new RecordAdapter();
             for (int c = 0; c < Columns.Length && c < values.Length; c++)
@@ -87,13 +87,13 @@ namespace Twitter.Connector
         }
 
         /// <summary>Orders the rows by their connection-string key.</summary>
-        public void U()
+        public void SortByPropertyName()
         {
             rows.Sort((a, b) => string.Compare(a.GetValue("PropertyName"), b.GetValue("PropertyName"), StringComparison.OrdinalIgnoreCase));
         }
 
         /// <summary>The rows.</summary>
-        public IResultSink<ExecutionContext2> w()
+        public IResultSink<ExecutionContext2> GetRows()
         {
             IResultSink<ExecutionContext2> sink = new IResultSink<ExecutionContext2>();
             foreach (ExecutionContext2 row in rows)
@@ -102,13 +102,13 @@ namespace Twitter.Connector
         }
 
         /// <summary>The number of properties.</summary>
-        public int i()
+        public int Count()
         {
             return rows.Count;
         }
 
         /// <summary>The property at index.</summary>
-        public ExecutionContext2 q(int index)
+        public ExecutionContext2 Get(int index)
         {
             return rows[index];
         }
