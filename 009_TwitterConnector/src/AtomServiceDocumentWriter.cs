@@ -15,7 +15,7 @@ namespace Twitter.Connector
             if (!bms)
                 InitializeService(pResult);
             WriteWorkspaceEnd();
-            WW(pResult);
+            WriteText(pResult);
 		}
 
 
@@ -37,7 +37,7 @@ namespace Twitter.Connector
 				this.WriteWorkspaceItem("metadata:singleton", pRow.GetValue("odata:name"));
             }
 
-	        WW(pResult);
+	        WriteText(pResult);
 		}
 
         protected internal virtual void WriteServiceHeader(string pDefaultName)	
@@ -109,7 +109,7 @@ namespace Twitter.Connector
             }
 
             WriteServiceHeader(bmv);
-            WW(pResult);
+            WriteText(pResult);
         }
 
         protected internal override string GetContentType(ExecutionContext pResult)

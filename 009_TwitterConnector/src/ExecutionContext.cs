@@ -1065,12 +1065,12 @@ namespace Twitter.Connector
 		public void InvokeCallback(Item item)
 		{
 			IStepHandler handler = GetCallback();
-			handler.Is(this, item);
+			handler.HandleItem(this, item);
 		}
 		public void InvokeTopCallback(Item item)
 		{
 			IStepHandler handler = (IStepHandler)this.callbacks.GetAt(0);
-			handler.Is(this, item);
+			handler.HandleItem(this, item);
 		}
 		public void PushMeta(Item item)
 		{

@@ -143,7 +143,7 @@ namespace Twitter.Connector
                     {
                         F.Append("\"odata.metadata\":\"").Append(base.BaseAddress).Append("$metadata#").Append(StringHelper.StripBrackets(SetPath)).Append("/@Element\"");
                     }
-                    this.q();
+                    this.WriteSeparator();
                 }
                 else
                 {
@@ -188,7 +188,7 @@ namespace Twitter.Connector
                 }
                 if (this.ODataVersion < ODataFeedWriter.Version3)
                 {
-                    this.q();
+                    this.WriteSeparator();
                 }
 
                 F.Append("\"").Append(relname).Append("\": ");
@@ -233,7 +233,7 @@ namespace Twitter.Connector
                         }
 
                         WriteMetadata(base.BaseAddress + reltable, SchemaNamespace + "."+reltable,key, bm);
-                        U(bm);
+                        AppendSeparator(bm);
                     }
 
 					bool first = false;
@@ -253,16 +253,16 @@ namespace Twitter.Connector
 
                         if (first)
 						{
-							U(bm);
+							AppendSeparator(bm);
 						}
-						f(values[a], types[a], value, bm);
+						WriteProperty(values[a], types[a], value, bm);
 						first = true;
 					}
 
                     bm.Append("}");
                     if (c < (count - 1))
                     {
-                        U(bm);
+                        AppendSeparator(bm);
                     }
                 }
 
@@ -290,7 +290,7 @@ namespace Twitter.Connector
 				}
 				if (this.ODataVersion > ODataFeedWriter.Version2)
 				{
-					this.q();
+					this.WriteSeparator();
 				}
 			}
 			
@@ -319,7 +319,7 @@ namespace Twitter.Connector
 
 				if (this.ODataVersion < ODataFeedWriter.Version3 || foundOne)
 				{
-					this.q();
+					this.WriteSeparator();
 				}
 
 				string type = kv.Type;
@@ -327,7 +327,7 @@ namespace Twitter.Connector
 				{
 					key = kv.Name;
 				}
-				this.q(key, type, (srsrow == null ? null : (string)srsrow.Get(0)));
+				this.WriteProperty(key, type, (srsrow == null ? null : (string)srsrow.Get(0)));
 
 				foundOne = true;
 			}
@@ -347,7 +347,7 @@ namespace Twitter.Connector
             this.RowsSinceFlush++;
             if (this.RowsSinceFlush > 150)
             {
-                WW(pResultset);
+                WriteText(pResultset);
                 RowsSinceFlush = 0;
             }
             rowCount++;
@@ -426,7 +426,7 @@ namespace Twitter.Connector
 				F.Append(");");
 			}
 
-            WW(pResultset);
+            WriteText(pResultset);
 		}
 
 		private string GetCallback()
@@ -468,7 +468,7 @@ namespace Twitter.Connector
 			{
 				if (null != name)
 				{
-					U(output);
+					AppendSeparator(output);
 				}
 				output.Append("\"").Append(JsonPayloadWriter.TypePropertyName).Append("\": \"").Append(type).Append("\"\r\n");
 			}

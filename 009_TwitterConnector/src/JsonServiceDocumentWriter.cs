@@ -42,7 +42,7 @@ namespace Twitter.Connector
 				entryCount++;
 
             }
-            WW(pResult);
+            WriteText(pResult);
         }
 
 		protected internal override bool CanWriteFlat()

@@ -2,7 +2,7 @@ namespace Twitter.Connector
 {
 	internal sealed class ResponseWriter : BaseHandler, IStepHandler
 	{
-		public void Is(ExecutionContext context, Item item)
+		public void HandleItem(ExecutionContext context, Item item)
 		{
 		}
 		public void WriteResponse(ExecutionContext context)

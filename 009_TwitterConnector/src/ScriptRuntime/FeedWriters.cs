@@ -1,6 +1,6 @@
 // Stand-in for the script server runtime that isn't in the first commit: the OData feed writer
 // (ODataFeedWriter) and service document writer (ServiceDocumentWriter) bases of JsonPayloadWriter and AtomServiceDocumentWriter.
-// They take the context's output items one by one (Is) and hand them to the subclass's steps;
+// They take the context's output items one by one (HandleItem) and hand them to the subclass's steps;
 // the names and settings they read come from the context's output item (odata:*).
 using System;
 
@@ -151,7 +151,7 @@ namespace Twitter.Connector
                 WriteFeedStart(context, row);
         }
 
-        public void Is(ExecutionContext context, Item item)
+        public void HandleItem(ExecutionContext context, Item item)
         {
             Start(context, item);
             WriteEntry(context, item);
@@ -166,12 +166,12 @@ namespace Twitter.Connector
         {
             BeginEntry(context, error);
             F.Append("{\"error\":{\"message\":\"").Append(JsonEscaper.Escape(ErrorFormatter.GetExceptionMessage(error))).Append("\"}}");
-            WW(context);
+            WriteText(context);
         }
 
         public void Complete(ExecutionContext context)
         {
-            WW(context);
+            WriteText(context);
         }
     }
 
@@ -196,7 +196,7 @@ namespace Twitter.Connector
             return false;
         }
 
-        public void Is(ExecutionContext context, Item item)
+        public void HandleItem(ExecutionContext context, Item item)
         {
             if (!bms)
                 ReadVersion(context);
@@ -211,12 +211,12 @@ namespace Twitter.Connector
         public void WriteError(ExecutionContext context, ConnectorException error)
         {
             F.Append(ErrorFormatter.GetExceptionMessage(error));
-            WW(context);
+            WriteText(context);
         }
 
         public void Complete(ExecutionContext context)
         {
-            WW(context);
+            WriteText(context);
         }
     }
 }

@@ -1,15 +1,15 @@
 // Stand-in for the script server runtime that isn't in the first commit: the step handler a
 // script context hands each output item to, and the OData output writer bases the part's
 // writers (JsonPayloadWriter, AtomServiceDocumentWriter, ...) derive from. The writers keep
-// their text in F and write it to the context's response (WW).
+// their text in F and write it to the context's response (WriteText).
 using System;
 
 namespace Twitter.Connector
 {
-    /// <summary>Takes the items a script produces (Is), then writes the response or the error.</summary>
+    /// <summary>Takes the items a script produces (HandleItem), then writes the response or the error.</summary>
     internal interface IStepHandler
     {
-        void Is(ExecutionContext context, Item item);
+        void HandleItem(ExecutionContext context, Item item);
         void WriteResponse(ExecutionContext context);
         void WriteError(ExecutionContext context, ConnectorException error);
         void Complete(ExecutionContext context);
@@ -41,7 +41,7 @@ namespace Twitter.Connector
         }
 
         /// <summary>Writes the text held so far to the response and empties it.</summary>
-        protected internal void WW(ExecutionContext context)
+        protected internal void WriteText(ExecutionContext context)
         {
             if (F.Length() == 0)
                 return;
@@ -63,19 +63,19 @@ namespace Twitter.Connector
         }
 
         /// <summary>Writes the separator between two values.</summary>
-        protected internal void q()
+        protected internal void WriteSeparator()
         {
-            U(F);
+            AppendSeparator(F);
         }
 
         /// <summary>Writes one property into the feed.</summary>
-        protected internal void q(string name, string type, string value)
+        protected internal void WriteProperty(string name, string type, string value)
         {
-            f(name, type, value, F);
+            WriteProperty(name, type, value, F);
         }
 
         /// <summary>Writes one property "name": value, quoted unless it is a number or a boolean.</summary>
-        protected internal void f(string name, string type, string value, TextBuilder text)
+        protected internal void WriteProperty(string name, string type, string value, TextBuilder text)
         {
             text.Append("\"").Append(JsonEscaper.Escape(name)).Append("\": ");
             if (value == null)
@@ -92,7 +92,7 @@ namespace Twitter.Connector
                 text.Append("\"").Append(JsonEscaper.Escape(value)).Append("\"");
         }
 
-        protected internal void U(TextBuilder text)
+        protected internal void AppendSeparator(TextBuilder text)
         {
             text.Append(",");
         }
