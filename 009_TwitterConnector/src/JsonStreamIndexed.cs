@@ -202,7 +202,7 @@ namespace Twitter.Connector
         d.Lu(true);
         d.Lm(aju.i());
         d.Ln(aju.X());
-        if (EmitMode==2 && !StringHelper.IsNullOrEmpty(countPrefix) && (keyColumn<0 || StringHelper.IsNullOrEmpty(d.GetValue(keyColumn))))
+        if (EmitMode==2 && !StringHelper.IsNullOrEmpty(countPrefix) && (keyColumn<0 || StringHelper.IsNullOrEmpty(d.LL(keyColumn))))
          {
           continue;
          }
