@@ -38,7 +38,7 @@ namespace RssDataProvider
                     request.Add("elementmapname", column.Get("ColumnName"));
                 }
             }
-            Ops.Exec(new XmlGetOperation2(), request, this);
+            Ops.Exec(new XmlGetRowsOperation(), request, this);
         }
 
         /// <summary>An item as the XML read gives it: its values named by their path below the item.</summary>

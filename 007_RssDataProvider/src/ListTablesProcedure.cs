@@ -41,7 +41,7 @@ namespace RssDataProvider
                 this.m_cOps.Push("limit", "1");
                 this.m_cOps.Push("getallrepeatelementtags", "FALSE");
 
-                Ops.Exec(new XmlGetOperation2(), this.m_cOps, this);
+                Ops.Exec(new XmlGetRowsOperation(), this.m_cOps, this);
 
                 if (!StringUtil2.IsNullOrEmpty(this.feedTitle))
                 {

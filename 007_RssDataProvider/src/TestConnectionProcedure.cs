@@ -20,7 +20,7 @@ namespace RssDataProvider
                     // Fetches the document without parsing it, so only the transfer itself is
                     // tested.
                     this.m_cOps.Push("parsedata", "FALSE");
-                    Ops.ExecOut(new XmlGetOperation2(), this.m_cOps);
+                    Ops.ExecOut(new XmlGetRowsOperation(), this.m_cOps);
                 }
                 catch (Exception e)
                 {

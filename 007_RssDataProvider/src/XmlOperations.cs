@@ -89,7 +89,7 @@ XmlHandles.CloseHandle(handle);
 }
  }
 }
-internal class XmlGetOperation2:FeedRequestBase,IOperation,IConfigurable
+internal class XmlGetRowsOperation:FeedRequestBase,IOperation,IConfigurable
 {
 internal ConfigSource Request=null;
 internal bool PushRowsNext=false;

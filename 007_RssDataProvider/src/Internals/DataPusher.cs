@@ -1,4 +1,4 @@
-// The part's XML-to-rows reader (written from its callers, XmlGetOperation and XmlGetOperation2):
+// The part's XML-to-rows reader (written from its callers, XmlGetOperation and XmlGetRowsOperation):
 // the request pushes the document's text into it; on Close it reads the document and hands rows
 // to the operation, one row per repeat element (or per sub-repeat element inside it), named by
 // the element and attribute paths below the repeat element.
