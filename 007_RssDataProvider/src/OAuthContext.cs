@@ -773,70 +773,70 @@ namespace RssDataProvider
         public static OAuthContext CreateFromSettings(ConfigSource configuration)
         {
             OAuthContext oAuthContext = new OAuthContext();
-            oAuthContext.SetAccessTokenUrl(configuration.vI("access_token_url"));
-            oAuthContext.SetVerifier(configuration.vI("verifier"));
-            oAuthContext.SetVersion(configuration.vI("version"));
-            oAuthContext.SetUser(configuration.vI("user"));
-            oAuthContext.SetPassword(configuration.vI("password"));
-            oAuthContext.SetScope(configuration.vI("scope"));
-            oAuthContext.SetClientId(configuration.vI("client_id"));
-            oAuthContext.SetClientSecret(configuration.vI("client_secret"));
-            oAuthContext.SetLaunchBrowserCmd(configuration.vI("launch_browser_cmd"));
-            oAuthContext.SetCallbackUrl(configuration.vI("callback_url"));
-            oAuthContext.SetToken(configuration.vI("token"));
-            oAuthContext.SetTokenSecret(configuration.vI("token_secret"));
-            oAuthContext.SetSignMethod(configuration.vI("sign_method"));
-            oAuthContext.SetGrantType(configuration.vI("grant_type"));
-            oAuthContext.SetPostData(configuration.vI("post_data"));
+            oAuthContext.SetAccessTokenUrl(configuration.Get("access_token_url"));
+            oAuthContext.SetVerifier(configuration.Get("verifier"));
+            oAuthContext.SetVersion(configuration.Get("version"));
+            oAuthContext.SetUser(configuration.Get("user"));
+            oAuthContext.SetPassword(configuration.Get("password"));
+            oAuthContext.SetScope(configuration.Get("scope"));
+            oAuthContext.SetClientId(configuration.Get("client_id"));
+            oAuthContext.SetClientSecret(configuration.Get("client_secret"));
+            oAuthContext.SetLaunchBrowserCmd(configuration.Get("launch_browser_cmd"));
+            oAuthContext.SetCallbackUrl(configuration.Get("callback_url"));
+            oAuthContext.SetToken(configuration.Get("token"));
+            oAuthContext.SetTokenSecret(configuration.Get("token_secret"));
+            oAuthContext.SetSignMethod(configuration.Get("sign_method"));
+            oAuthContext.SetGrantType(configuration.Get("grant_type"));
+            oAuthContext.SetPostData(configuration.Get("post_data"));
             oAuthContext.SetParameters(StringUtil2.GetPrefixedValues(configuration.vU(), "param:*"));
             {
-                if (!StringUtil2.IsNullOrEmpty(configuration.vI("state")))
+                if (!StringUtil2.IsNullOrEmpty(configuration.Get("state")))
                 {
-                    oAuthContext.GetParameters().Put("state", configuration.vI("state"));
+                    oAuthContext.GetParameters().Put("state", configuration.Get("state"));
                 }
             }
-            oAuthContext.SetAuthorizeUrl(configuration.vI("authorize_url"));
-            oAuthContext.SetRequestTokenUrl(configuration.vI("request_token_url"));
+            oAuthContext.SetAuthorizeUrl(configuration.Get("authorize_url"));
+            oAuthContext.SetRequestTokenUrl(configuration.Get("request_token_url"));
 
-            oAuthContext.SetOtherOptions(configuration.vI("other_options"));
-            oAuthContext.SetRefreshToken(configuration.vI("refresh_token"));
+            oAuthContext.SetOtherOptions(configuration.Get("other_options"));
+            oAuthContext.SetRefreshToken(configuration.Get("refresh_token"));
 
-            oAuthContext.SetLogFile(configuration.vI("logfile"));
-            oAuthContext.SetVerbosity(configuration.vI("verbosity"));
-            oAuthContext.SetHideRequestFromLogFile(StringUtil2.ToBoolean(configuration.vI("hiderequestfromlogfile"), false));
+            oAuthContext.SetLogFile(configuration.Get("logfile"));
+            oAuthContext.SetVerbosity(configuration.Get("verbosity"));
+            oAuthContext.SetHideRequestFromLogFile(StringUtil2.ToBoolean(configuration.Get("hiderequestfromlogfile"), false));
 
-            oAuthContext.SetUseJwt(StringUtil2.ToBoolean(configuration.vI("oauth_use_jwt"), false));
-            oAuthContext.SetJwtIssuer(configuration.vI("jwt_issuer"));
-            oAuthContext.SetJwtSubject(configuration.vI("jwt_subject"));
-            oAuthContext.SetJwtAudience(configuration.vI("jwt_audience"));
-            oAuthContext.SetJwtScope(configuration.vI("jwt_scope"));
-            oAuthContext.SetJwtSignatureAlgorithm(configuration.vI("jwt_signature_algorithm"));
+            oAuthContext.SetUseJwt(StringUtil2.ToBoolean(configuration.Get("oauth_use_jwt"), false));
+            oAuthContext.SetJwtIssuer(configuration.Get("jwt_issuer"));
+            oAuthContext.SetJwtSubject(configuration.Get("jwt_subject"));
+            oAuthContext.SetJwtAudience(configuration.Get("jwt_audience"));
+            oAuthContext.SetJwtScope(configuration.Get("jwt_scope"));
+            oAuthContext.SetJwtSignatureAlgorithm(configuration.Get("jwt_signature_algorithm"));
 
-            oAuthContext.SetJwtCertStoreTypeByName(configuration.vI("jwt_cert_store_type"));
-            oAuthContext.SetJwtCertStore(configuration.vI("jwt_cert_store"));
-            oAuthContext.SetJwtCertStorePassword(configuration.vI("jwt_cert_store_password"));
-            oAuthContext.SetJwtCertSubject(configuration.vI("jwt_cert_subject"));
-            oAuthContext.SetJwtValidityTime(StringUtil2.ToInt(configuration.vI("jwt_validity_time"), 3600));
+            oAuthContext.SetJwtCertStoreTypeByName(configuration.Get("jwt_cert_store_type"));
+            oAuthContext.SetJwtCertStore(configuration.Get("jwt_cert_store"));
+            oAuthContext.SetJwtCertStorePassword(configuration.Get("jwt_cert_store_password"));
+            oAuthContext.SetJwtCertSubject(configuration.Get("jwt_cert_subject"));
+            oAuthContext.SetJwtValidityTime(StringUtil2.ToInt(configuration.Get("jwt_validity_time"), 3600));
 
-            oAuthContext.SetWebServerTimeout(StringUtil2.ToInt(configuration.vI("webservertimeout"), 120));
+            oAuthContext.SetWebServerTimeout(StringUtil2.ToInt(configuration.Get("webservertimeout"), 120));
 
-            oAuthContext.SetSslCert(configuration.vI("SSLCert"));
+            oAuthContext.SetSslCert(configuration.Get("SSLCert"));
         
-            oAuthContext.SetFirewallServer(configuration.vI("firewall_server"));
-            oAuthContext.SetFirewallType(configuration.vI("firewall_type"));
-            oAuthContext.SetFirewallUser(configuration.vI("firewall_user"));
-            oAuthContext.SetFirewallPassword(configuration.vI("firewall_password"));
-            oAuthContext.SetFirewallPort(configuration.vI("firewall_port"));
+            oAuthContext.SetFirewallServer(configuration.Get("firewall_server"));
+            oAuthContext.SetFirewallType(configuration.Get("firewall_type"));
+            oAuthContext.SetFirewallUser(configuration.Get("firewall_user"));
+            oAuthContext.SetFirewallPassword(configuration.Get("firewall_password"));
+            oAuthContext.SetFirewallPort(configuration.Get("firewall_port"));
 
-            oAuthContext.SetProxyAuto(configuration.vI("proxy_auto"));
-            oAuthContext.SetProxyOption(configuration.vI("proxy_exceptions"));
-            oAuthContext.SetProxySslType(configuration.vI("proxy_ssltype"));
-            oAuthContext.SetProxyServer(configuration.vI("proxy_server"));
-            oAuthContext.SetProxyUser(configuration.vI("proxy_user"));
-            oAuthContext.SetProxyPassword(configuration.vI("proxy_password"));
-            oAuthContext.SetProxyPort(configuration.vI("proxy_port"));
+            oAuthContext.SetProxyAuto(configuration.Get("proxy_auto"));
+            oAuthContext.SetProxyOption(configuration.Get("proxy_exceptions"));
+            oAuthContext.SetProxySslType(configuration.Get("proxy_ssltype"));
+            oAuthContext.SetProxyServer(configuration.Get("proxy_server"));
+            oAuthContext.SetProxyUser(configuration.Get("proxy_user"));
+            oAuthContext.SetProxyPassword(configuration.Get("proxy_password"));
+            oAuthContext.SetProxyPort(configuration.Get("proxy_port"));
 
-            oAuthContext.SetRecordToFile(configuration.vI("recordtofile"));
+            oAuthContext.SetRecordToFile(configuration.Get("recordtofile"));
 
             oAuthContext.SetSettingsSource(configuration);
 

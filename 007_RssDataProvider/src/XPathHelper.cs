@@ -1011,7 +1011,7 @@ namespace RssDataProvider
             }
             // AuthMode defaults to Web. Only App mode with a grant other than client uses the
             // interactive flow, which needs a process that has no current HTTP request.
-            l = StringUtil2.IfEmpty(a.vI("AuthMode"), "Web").ToUpper();
+            l = StringUtil2.IfEmpty(a.Get("AuthMode"), "Web").ToUpper();
             if (l.Equals("APP") && !StringUtil.EqualsIgnoreCase(k, "client"))
             {
                 if (IsHttpContextAvailable())

@@ -52,8 +52,8 @@ namespace RssDataProvider
 
 		public void Execute(ConfigSource p)
 		{
-			RowScanDepth = StringUtil2.ToInt(p.vI("RowScanDepth"), 100);
-			int limit = StringUtil2.ToInt(p.vI("PageSize"), 1000);
+			RowScanDepth = StringUtil2.ToInt(p.Get("RowScanDepth"), 100);
+			int limit = StringUtil2.ToInt(p.Get("PageSize"), 1000);
 
 			if (RowScanDepth < limit)
 			{
@@ -61,9 +61,9 @@ namespace RssDataProvider
 			}
 
 			//set up the path delimiter
-			this.PathDelimiter = StringUtil2.IfEmpty(p.vI("pathdelimiter"), "|").Substring(0, 1);
+			this.PathDelimiter = StringUtil2.IfEmpty(p.Get("pathdelimiter"), "|").Substring(0, 1);
 
-			encodingMode = StringUtil2.IfEmpty(p.vI("decoding"), "NONE").ToUpper();
+			encodingMode = StringUtil2.IfEmpty(p.Get("decoding"), "NONE").ToUpper();
 
 			if (StringUtil.EqualsIgnoreCase(encodingMode, "HTML") || StringUtil.EqualsIgnoreCase(encodingMode, "XML"))
 			{
@@ -90,16 +90,16 @@ namespace RssDataProvider
 			global::ColumnMap query = new global::ColumnMap();
 			bool tempBool;
 
-			tempBool = StringUtil2.IsNullOrEmpty(p.vI("resultcodexpath"));
+			tempBool = StringUtil2.IsNullOrEmpty(p.Get("resultcodexpath"));
 			if (!tempBool)
 			{
-				query.Put(p.vI("resultcodexpath"), "resultcodexpath");
+				query.Put(p.Get("resultcodexpath"), "resultcodexpath");
 			}
 
-			tempBool = StringUtil2.IsNullOrEmpty(p.vI("resultsuccesscode"));
+			tempBool = StringUtil2.IsNullOrEmpty(p.Get("resultsuccesscode"));
 			if (!tempBool)
 			{
-				query.Put(p.vI("resultsuccesscode"), "resultsuccesscode");
+				query.Put(p.Get("resultsuccesscode"), "resultsuccesscode");
 			}
 
 			tempBool = StringUtil2.IsNullOrEmpty(p.vI(nPX.iw("\u3eb5\u1e86\u93de\udb99\ude52\u099f")));
@@ -116,7 +116,7 @@ namespace RssDataProvider
 				repeatelements.Add(p.Av("repeatelement", i));
 			}
 
-			bool indexparentchildren = StringUtil2.ToBoolean(p.vI("indexparentnodes"), true);
+			bool indexparentchildren = StringUtil2.ToBoolean(p.Get("indexparentnodes"), true);
 			Handler.c(indexparentchildren);
 
 			global::ItemList<string> subrepeatelements = new global::ItemList<string>();
@@ -128,7 +128,7 @@ namespace RssDataProvider
 
 			Handler.s(subrepeatelements);
 
-			Handler.T(query, repeatelements, StringUtil2.ToBoolean(p.vI("getallrepeatelementtags"), true));
+			Handler.T(query, repeatelements, StringUtil2.ToBoolean(p.Get("getallrepeatelementtags"), true));
 			ExecuteRequest(p);
 
 
@@ -142,7 +142,7 @@ namespace RssDataProvider
 
 			if (keywords.ContainsKey("resultcodexpath"))
 			{
-				if (!keywords.Get("resultcodexpath").Get(0).ToLower().Equals(p.vI("resultsuccesscode").ToLower()))
+				if (!keywords.Get("resultcodexpath").Get(0).ToLower().Equals(p.Get("resultsuccesscode").ToLower()))
 				{
 					//There was an error on query return
 					throw new CacheException("XMLGetOps", keywords.Get(nPX.iw("\u3eb5\u1e86\u93de\udb99\ude52\u099f")).Get(0));
@@ -232,7 +232,7 @@ namespace RssDataProvider
 
 			bool tempBool;
 
-			tempBool = StringUtil2.ToBoolean(p.vI("sorttablecolumns"), true);
+			tempBool = StringUtil2.ToBoolean(p.Get("sorttablecolumns"), true);
 			if (tempBool)
 			{
 				ColumnNames = StringUtil2.Sorted(ColumnNames);
@@ -242,7 +242,7 @@ namespace RssDataProvider
 			{
 				p.vp().Cd("*");
 				p.AC("ColumnName", safeColName(ColumnNames[i]));
-				p.AC("TableName", p.vI("TableName"));
+				p.AC("TableName", p.Get("TableName"));
 				p.AC("IsKey", "false");
 				p.AC("DataTypeName", TypeMapper.GetTypeName(ColumnNames[i]));
 				p.AC("ColumnSize", TypeMapper.GetFieldSize(ColumnNames[i]) + "");

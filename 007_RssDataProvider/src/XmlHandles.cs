@@ -109,7 +109,7 @@ namespace RssDataProvider
 
 		private static object OpenXml(ConfigSource p, int mode)
 		{
-			string uri = p.vI("uri");
+			string uri = p.Get("uri");
 			object retXml;
 			bool tempBool;
 
@@ -140,7 +140,7 @@ namespace RssDataProvider
 
 		private static object ExecuteXmlOp(ConfigSource p, int mode, string uri)
 		{
-			bool preservewhitespace = StringUtil2.ToBoolean(p.vI("preservewhitespace"), false);
+			bool preservewhitespace = StringUtil2.ToBoolean(p.Get("preservewhitespace"), false);
 
 			if (mode == 1) //Read
 			{

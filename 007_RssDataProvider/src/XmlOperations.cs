@@ -20,10 +20,10 @@ return info;
 }
 public void Execute(ConfigSource source)
 {
-bool recurse=StringUtil2.ToBoolean(source.vI("recursenodes"),false);
-string xpath=source.vI("xpath");
+bool recurse=StringUtil2.ToBoolean(source.Get("recursenodes"),false);
+string xpath=source.Get("xpath");
 if(!StringUtil2.IsNullOrEmpty(xpath))xpath=xpath.Trim();
-string handle=source.vI("handle");
+string handle=source.Get("handle");
 if(!StringUtil2.IsNullOrEmpty(handle))
 {
 StringList<string> paths=XPathHelper.SelectNodes(XmlHandles.GetReader(source,handle),xpath,recurse);
@@ -37,13 +37,13 @@ else
 {
 object previous=source.CX("_xml");
 XmlReaderHandle reader=(XmlReaderHandle)(previous);
-string uri=source.vI("uri");
-string text=source.vI("text");
+string uri=source.Get("uri");
+string text=source.Get("text");
 if(!StringUtil2.IsNullOrEmpty(uri))
 {
 if(reader==null || !reader.MatchesUri(uri))
 {
-handle=XmlHandles.RegisterHandle(1,uri,source.vI("schemafile"),source);
+handle=XmlHandles.RegisterHandle(1,uri,source.Get("schemafile"),source);
 reader=XmlHandles.GetReader(source,handle);
 }
 }
@@ -51,7 +51,7 @@ else if(!StringUtil2.IsNullOrEmpty(text))
 {
 if(reader==null || !reader.MatchesUri(text))
 {
-handle=XmlHandles.RegisterHandle(3,text,source.vI("schemafile"),source);
+handle=XmlHandles.RegisterHandle(3,text,source.Get("schemafile"),source);
 reader=XmlHandles.GetReader(source,handle);
 }
 }
@@ -187,15 +187,15 @@ return info;
 public void Execute(ConfigSource source)
 {
 Request=source;
-if(StringUtil2.ToBoolean(source.vI("parsedata"),true))
+if(StringUtil2.ToBoolean(source.Get("parsedata"),true))
 {
 PushResponseHeaders=source.vS("pushresponseheader")>0;
-PushRowsNext=StringUtil2.ToBoolean(source.vI("pushrowsnext"),false);
-this.Limit=StringUtil2.ToInt(source.vI("Limit"),0);
-int i=StringUtil2.ToInt(source.vI("PageSize"),1000);
+PushRowsNext=StringUtil2.ToBoolean(source.Get("pushrowsnext"),false);
+this.Limit=StringUtil2.ToInt(source.Get("Limit"),0);
+int i=StringUtil2.ToInt(source.Get("PageSize"),1000);
 if(this.Limit>0 && this.Limit<i)
 i=this.Limit;
-encodingMode=StringUtil2.IfEmpty(source.vI("decoding"),"NONE").ToUpper();
+encodingMode=StringUtil2.IfEmpty(source.Get("decoding"),"NONE").ToUpper();
 if(StringUtil.EqualsIgnoreCase(encodingMode,"NONE"))
 decodeContent=true;
 else
@@ -203,11 +203,11 @@ decodeContent=false;
 Handler=new DataPusher(source);
 Handler.Rl(this);
 Handler.RF(i);
-Handler.b(StringUtil2.ToBoolean(source.vI("usevectoritems"),false));
-Handler.x(StringUtil2.IfEmpty(source.vI("pushprefix"),""));
-Handler.o(StringUtil2.ToBoolean(source.vI("outputprefix"),false));
-Handler.Rn(StringUtil2.ToBoolean(source.vI("pushrepeatelementorder"),false));
-Handler.Rb(StringUtil2.ToBoolean(source.vI("pushrowifmissingsubrepeat"),true));
+Handler.b(StringUtil2.ToBoolean(source.Get("usevectoritems"),false));
+Handler.x(StringUtil2.IfEmpty(source.Get("pushprefix"),""));
+Handler.o(StringUtil2.ToBoolean(source.Get("outputprefix"),false));
+Handler.Rn(StringUtil2.ToBoolean(source.Get("pushrepeatelementorder"),false));
+Handler.Rb(StringUtil2.ToBoolean(source.Get("pushrowifmissingsubrepeat"),true));
 ColumnMap elementMap=new ColumnMap();
 if(source.vS("elementmappath")!=source.vS("elementmapname"))
 throw new CacheException("XMLGetOps","You must specify an elementmappath for each elementmapname, and vice versa.");
@@ -225,14 +225,14 @@ throw new CacheException("XMLGetOps","You must specify an aggregatepath for each
 for(i=0;i<source.vS("aggregatepath");i++)
 AggregateMap.Put(source.Av("aggregatepath",i),source.Av("aggregatename",i));
 Handler.RR(AggregateMap);
-Handler.RH(StringUtil2.IfEmpty(source.vI("aggregateformat"),DataPusher.F));
+Handler.RH(StringUtil2.IfEmpty(source.Get("aggregateformat"),DataPusher.F));
 ColumnMap delimitedMap=new ColumnMap();
 if(source.vS("delimitedpath")!=source.vS("delimitedname"))
 throw new CacheException("XMLGetOps","You must specify a delimitedpath for each delimitedname, and vice versa.");
 for(i=0;i<source.vS("delimitedpath");i++)
 delimitedMap.Put(source.Av("delimitedpath",i),source.Av("delimitedname",i));
 Handler.RK(delimitedMap);
-Handler.RJ(StringUtil2.IfEmpty(source.vI("fielddelimiter"),","));
+Handler.RJ(StringUtil2.IfEmpty(source.Get("fielddelimiter"),","));
 SplitAggregates=new TypeMap<string,string>();
 if(source.vS("splitaggregatepath")!=source.vS("splitaggregatename"))
 throw new CacheException("XMLGetOps","You must specify a splitaggregatepath for each splitaggregatename, and vice versa.");
@@ -241,28 +241,28 @@ for(i=0;i<source.vS("splitaggregatepath");i++)
 if(!SplitAggregates.ContainsKey(source.Av("splitaggregatepath",i)))
 SplitAggregates.Put(source.Av("splitaggregatepath",i),source.Av("splitaggregatename",i));
 }
-if(!StringUtil2.IsNullOrEmpty(source.vI("resultcodexpath")))
-elementMap.Put(source.vI("resultcodexpath"),"resultcodexpath");
-if(!StringUtil2.IsNullOrEmpty(source.vI("resultsuccesscode")))
-elementMap.Put(source.vI("resultsuccesscode"),"resultsuccesscode");
-if(!StringUtil2.IsNullOrEmpty(source.vI("")))
-elementMap.Put(source.vI(""),"errormsgxpath");
+if(!StringUtil2.IsNullOrEmpty(source.Get("resultcodexpath")))
+elementMap.Put(source.Get("resultcodexpath"),"resultcodexpath");
+if(!StringUtil2.IsNullOrEmpty(source.Get("resultsuccesscode")))
+elementMap.Put(source.Get("resultsuccesscode"),"resultsuccesscode");
+if(!StringUtil2.IsNullOrEmpty(source.Get("")))
+elementMap.Put(source.Get(""),"errormsgxpath");
 ItemList<string> repeatElements=new ItemList<string>();
 for(i=0;i<source.vU().CB("repeatelement");i++)
 repeatElements.Add(source.Av("repeatelement",i));
-Handler.c(StringUtil2.ToBoolean(source.vI("indexparentnodes"),true));
+Handler.c(StringUtil2.ToBoolean(source.Get("indexparentnodes"),true));
 ItemList<string> subRepeatElements=new ItemList<string>();
 for(i=0;i<source.vU().CB("subrepeatelement");i++)
 subRepeatElements.Add(source.Av("subrepeatelement",i));
 Handler.s(subRepeatElements);
 
-Handler.T(elementMap,repeatElements,StringUtil2.ToBoolean(source.vI("getallrepeatelementtags"),true));
+Handler.T(elementMap,repeatElements,StringUtil2.ToBoolean(source.Get("getallrepeatelementtags"),true));
 ExecuteRequest(source);
 if(LastError!=null)
 throw LastError;
 if(Handler.G().ContainsKey("resultcodexpath"))
 {
-if(!Handler.G().Get("resultcodexpath").Get(0).ToLower().Equals(source.vI("resultsuccesscode").ToLower()))
+if(!Handler.G().Get("resultcodexpath").Get(0).ToLower().Equals(source.Get("resultsuccesscode").ToLower()))
 throw new CacheException("XMLGetOps",Handler.G().Get("").Get(0));
 }
 else if(Handler.G().ContainsKey("errormsgxpath"))
@@ -283,7 +283,7 @@ if(this.Limit>0 && RowCount>this.Limit)
 Cancel();
 return;
 }
-bool useVector=StringUtil2.ToBoolean(Request.vI("usevectoritems"),false);
+bool useVector=StringUtil2.ToBoolean(Request.Get("usevectoritems"),false);
 if(PushRowsNext)
 item.Jn("rows@next",StringUtil2.FromInt(RowCount));
 ConfigReader row=Request.vp();
@@ -356,18 +356,18 @@ return info;
 }
 public void Execute(ConfigSource source)
 {
-string uri=source.vI("uri");
-string text=source.vI("text");
+string uri=source.Get("uri");
+string text=source.Get("text");
 string handle=null;
 if(StringUtil2.IsNullOrEmpty(uri) && StringUtil2.IsNullOrEmpty(text))
 throw new CacheException("Open","URI or Text must be supplied.");
 if(!StringUtil2.IsNullOrEmpty(uri))
 {
-int mode=source.vI("mode").Equals("READ")?1:2;
-handle=XmlHandles.RegisterHandle(mode,source.vI("uri"),source.vI("schemafile"),source);
+int mode=source.Get("mode").Equals("READ")?1:2;
+handle=XmlHandles.RegisterHandle(mode,source.Get("uri"),source.Get("schemafile"),source);
 }
 else if(!StringUtil2.IsNullOrEmpty(text))
-handle=XmlHandles.RegisterHandle(3,text,source.vI("schemafile"),source);
+handle=XmlHandles.RegisterHandle(3,text,source.Get("schemafile"),source);
 source.AC("handle",handle);
 source.vt();
 }
@@ -388,11 +388,11 @@ return info;
 public void Execute(ConfigSource source)
 {
 string handle=null;
-bool recurse=StringUtil2.ToBoolean(source.vI("recursenodes"),false);
+bool recurse=StringUtil2.ToBoolean(source.Get("recursenodes"),false);
 object previous=source.CX("_xml");
 XmlReaderHandle reader=(XmlReaderHandle)(previous);
-string uri=source.vI("uri");
-string text=source.vI("text");
+string uri=source.Get("uri");
+string text=source.Get("text");
 if(!StringUtil2.IsNullOrEmpty(uri))
 {
 if(reader==null || !reader.MatchesUri(uri))
@@ -405,7 +405,7 @@ return;
 }
 else
 {
-handle=XmlHandles.RegisterHandle(1,uri,source.vI("schemafile"),source);
+handle=XmlHandles.RegisterHandle(1,uri,source.Get("schemafile"),source);
 reader=XmlHandles.GetReader(source,handle);
 }
 }
@@ -422,7 +422,7 @@ return;
 }
 else
 {
-handle=XmlHandles.RegisterHandle(3,text,source.vI("schemafile"),source);
+handle=XmlHandles.RegisterHandle(3,text,source.Get("schemafile"),source);
 reader=XmlHandles.GetReader(source,handle);
 }
 }
@@ -432,7 +432,7 @@ throw new CacheException("DOMSearch","Unable to find XML object, make sure the f
 try
 {
 string basePath=handle==null?reader.GetCurrentBaseUri():"/";
-StringList<string> paths=XPathHelper.SelectNodes(reader,source.vI("xpath"),recurse);
+StringList<string> paths=XPathHelper.SelectNodes(reader,source.Get("xpath"),recurse);
 source.AU("_xml",reader);
 try
 {
@@ -461,12 +461,12 @@ XmlHandles.CloseHandle(handle);
 }
 static XmlSegmentStreamer CreateStreamer(ConfigSource source,string uri)
 {
-string xpath=source.vI("xpath");
+string xpath=source.Get("xpath");
 if(!StringUtil2.IsNullOrEmpty(xpath) && xpath[0]=='/' && xpath.LastIndexOf('/')>1 && xpath.IndexOf('[')<0 && xpath.IndexOf('@')<0)
 {
 string[] parts=StringUtil2.Split(StringUtil.Substring(xpath,1),true,'/');
 if(parts!=null && parts.Length>1)
-return new XmlSegmentStreamer(uri,StringUtil2.ToBoolean(source.vI("preservewhitespace"),false),parts);
+return new XmlSegmentStreamer(uri,StringUtil2.ToBoolean(source.Get("preservewhitespace"),false),parts);
 }
 return null;
 }

@@ -11,14 +11,14 @@ namespace RssDataProvider
 
 		public void Execute(ConfigSource p)
 		{
-			XmlWriterHandle myWriter = XmlHandles.GetWriter(p, p.vI("handle"));
+			XmlWriterHandle myWriter = XmlHandles.GetWriter(p, p.Get("handle"));
 			bool tempBool;
 
 			try
 			{
 				string type;
 
-				type = p.vI("type");
+				type = p.Get("type");
 
 				int mode;
 
@@ -119,7 +119,7 @@ namespace RssDataProvider
 				XmlHandles.WriteNodes(myWriter, mode, names, values, namespaces);
 			} finally
 			{
-				tempBool = myWriter == null || !StringUtil2.IsNullOrEmpty(p.vI("handle"));
+				tempBool = myWriter == null || !StringUtil2.IsNullOrEmpty(p.Get("handle"));
 
 				if (!tempBool)
 				{
