@@ -847,68 +847,68 @@ namespace RssDataProvider
         {
             OAuthContext oAuthContext = new OAuthContext();
 
-            oAuthContext.SetAccessTokenUrl(configuration.CC("access_token_url"));
-            oAuthContext.SetVerifier(configuration.CC("verifier"));
-            oAuthContext.SetVersion(configuration.CC("version"));
-            oAuthContext.SetUser(configuration.CC("user"));
-            oAuthContext.SetPassword(configuration.CC("password"));
-            oAuthContext.SetScope(configuration.CC("scope"));
-            oAuthContext.SetClientId(configuration.CC("client_id"));
-            oAuthContext.SetClientSecret(configuration.CC("client_secret"));
-            oAuthContext.SetLaunchBrowserCmd(configuration.CC("launch_browser_cmd"));
-            oAuthContext.SetCallbackUrl(configuration.CC("callback_url"));
-            oAuthContext.SetToken(configuration.CC("token"));
-            oAuthContext.SetTokenSecret(configuration.CC("token_secret"));
-            oAuthContext.SetSignMethod(configuration.CC("sign_method"));
-            oAuthContext.SetGrantType(configuration.CC("grant_type"));
-            oAuthContext.SetPostData(configuration.CC("post_data"));
+            oAuthContext.SetAccessTokenUrl(configuration.Get("access_token_url"));
+            oAuthContext.SetVerifier(configuration.Get("verifier"));
+            oAuthContext.SetVersion(configuration.Get("version"));
+            oAuthContext.SetUser(configuration.Get("user"));
+            oAuthContext.SetPassword(configuration.Get("password"));
+            oAuthContext.SetScope(configuration.Get("scope"));
+            oAuthContext.SetClientId(configuration.Get("client_id"));
+            oAuthContext.SetClientSecret(configuration.Get("client_secret"));
+            oAuthContext.SetLaunchBrowserCmd(configuration.Get("launch_browser_cmd"));
+            oAuthContext.SetCallbackUrl(configuration.Get("callback_url"));
+            oAuthContext.SetToken(configuration.Get("token"));
+            oAuthContext.SetTokenSecret(configuration.Get("token_secret"));
+            oAuthContext.SetSignMethod(configuration.Get("sign_method"));
+            oAuthContext.SetGrantType(configuration.Get("grant_type"));
+            oAuthContext.SetPostData(configuration.Get("post_data"));
             oAuthContext.SetParameters(StringUtil2.GetPrefixedValues(configuration, "param:*"));
             {
-                if (!StringUtil2.IsNullOrEmpty(configuration.CC("state")))
+                if (!StringUtil2.IsNullOrEmpty(configuration.Get("state")))
                 {
-                    oAuthContext.GetParameters().Put("state", configuration.CC("state"));
+                    oAuthContext.GetParameters().Put("state", configuration.Get("state"));
                 }
             }
-            oAuthContext.SetAuthorizeUrl(configuration.CC("authorize_url"));
-            oAuthContext.SetRequestTokenUrl(configuration.CC("request_token_url"));
+            oAuthContext.SetAuthorizeUrl(configuration.Get("authorize_url"));
+            oAuthContext.SetRequestTokenUrl(configuration.Get("request_token_url"));
 
-            oAuthContext.SetOtherOptions(configuration.CC("other_options"));
-            oAuthContext.SetRefreshToken(configuration.CC("refresh_token"));
+            oAuthContext.SetOtherOptions(configuration.Get("other_options"));
+            oAuthContext.SetRefreshToken(configuration.Get("refresh_token"));
 
-            oAuthContext.SetLogFile(configuration.CC("logfile"));
-            oAuthContext.SetVerbosity(configuration.CC("verbosity"));
-            oAuthContext.SetHideRequestFromLogFile(StringUtil2.ToBoolean(configuration.CC("hiderequestfromlogfile"), false));
+            oAuthContext.SetLogFile(configuration.Get("logfile"));
+            oAuthContext.SetVerbosity(configuration.Get("verbosity"));
+            oAuthContext.SetHideRequestFromLogFile(StringUtil2.ToBoolean(configuration.Get("hiderequestfromlogfile"), false));
 
-            oAuthContext.SetUseJwt(StringUtil2.ToBoolean(configuration.CC("oauth_use_jwt"), false));
-            oAuthContext.SetJwtIssuer(configuration.CC("jwt_issuer"));
-            oAuthContext.SetJwtSubject(configuration.CC("jwt_subject"));
-            oAuthContext.SetJwtAudience(configuration.CC("jwt_audience"));
-            oAuthContext.SetJwtScope(configuration.CC("jwt_scope"));
-            oAuthContext.SetJwtSignatureAlgorithm(configuration.CC("jwt_signature_algorithm"));
+            oAuthContext.SetUseJwt(StringUtil2.ToBoolean(configuration.Get("oauth_use_jwt"), false));
+            oAuthContext.SetJwtIssuer(configuration.Get("jwt_issuer"));
+            oAuthContext.SetJwtSubject(configuration.Get("jwt_subject"));
+            oAuthContext.SetJwtAudience(configuration.Get("jwt_audience"));
+            oAuthContext.SetJwtScope(configuration.Get("jwt_scope"));
+            oAuthContext.SetJwtSignatureAlgorithm(configuration.Get("jwt_signature_algorithm"));
 
-            oAuthContext.SetJwtCertStoreType(StringUtil2.ToInt(configuration.CC("jwt_cert_store_type"), 0));
-            oAuthContext.SetJwtCertStore(configuration.CC("jwt_cert_store"));
-            oAuthContext.SetJwtCertStorePassword(configuration.CC("jwt_cert_store_password"));
-            oAuthContext.SetJwtCertSubject(configuration.CC("jwt_cert_subject"));
-            oAuthContext.SetJwtValidityTime(StringUtil2.ToInt(configuration.CC("jwt_validity_time"), 3600));
+            oAuthContext.SetJwtCertStoreType(StringUtil2.ToInt(configuration.Get("jwt_cert_store_type"), 0));
+            oAuthContext.SetJwtCertStore(configuration.Get("jwt_cert_store"));
+            oAuthContext.SetJwtCertStorePassword(configuration.Get("jwt_cert_store_password"));
+            oAuthContext.SetJwtCertSubject(configuration.Get("jwt_cert_subject"));
+            oAuthContext.SetJwtValidityTime(StringUtil2.ToInt(configuration.Get("jwt_validity_time"), 3600));
 
-            oAuthContext.SetSslCert(configuration.CC("SSLCert"));
+            oAuthContext.SetSslCert(configuration.Get("SSLCert"));
 
-            oAuthContext.SetFirewallServer(configuration.CC("firewall_server"));
-            oAuthContext.SetFirewallType(configuration.CC("firewall_type"));
-            oAuthContext.SetFirewallUser(configuration.CC("firewall_user"));
-            oAuthContext.SetFirewallPassword(configuration.CC("firewall_password"));
-            oAuthContext.SetFirewallPort(configuration.CC("firewall_port"));
+            oAuthContext.SetFirewallServer(configuration.Get("firewall_server"));
+            oAuthContext.SetFirewallType(configuration.Get("firewall_type"));
+            oAuthContext.SetFirewallUser(configuration.Get("firewall_user"));
+            oAuthContext.SetFirewallPassword(configuration.Get("firewall_password"));
+            oAuthContext.SetFirewallPort(configuration.Get("firewall_port"));
 
-            oAuthContext.SetProxyAuto(configuration.CC("proxy_auto"));
-            oAuthContext.SetProxyOption(configuration.CC("proxy_exceptions"));
-            oAuthContext.SetProxySslType(configuration.CC("proxy_ssltype"));
-            oAuthContext.SetProxyServer(configuration.CC("proxy_server"));
-            oAuthContext.SetProxyUser(configuration.CC("proxy_user"));
-            oAuthContext.SetProxyPassword(configuration.CC("proxy_password"));
-            oAuthContext.SetProxyPort(configuration.CC("proxy_port"));
+            oAuthContext.SetProxyAuto(configuration.Get("proxy_auto"));
+            oAuthContext.SetProxyOption(configuration.Get("proxy_exceptions"));
+            oAuthContext.SetProxySslType(configuration.Get("proxy_ssltype"));
+            oAuthContext.SetProxyServer(configuration.Get("proxy_server"));
+            oAuthContext.SetProxyUser(configuration.Get("proxy_user"));
+            oAuthContext.SetProxyPassword(configuration.Get("proxy_password"));
+            oAuthContext.SetProxyPort(configuration.Get("proxy_port"));
 
-            oAuthContext.SetRecordToFile(configuration.CC("recordtofile"));
+            oAuthContext.SetRecordToFile(configuration.Get("recordtofile"));
 
             return oAuthContext;
         }

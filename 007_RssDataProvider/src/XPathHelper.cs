@@ -849,61 +849,61 @@ namespace RssDataProvider
             if (e != null)
             {
                 // The connection object is always copied, overwriting any value on the operation.
-                b.Jl("connectionobject", e.CC("connectionobject"));
-                if (StringUtil2.IsNullOrEmpty(b.CC("OAuthVersion")) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthVersion")))
+                b.Jl("connectionobject", e.Get("connectionobject"));
+                if (StringUtil2.IsNullOrEmpty(b.Get("OAuthVersion")) && !StringUtil2.IsNullOrEmpty(e.Get("OAuthVersion")))
                 {
-                    b.Jl("OAuthVersion", e.CC("OAuthVersion"));
+                    b.Jl("OAuthVersion", e.Get("OAuthVersion"));
                 }
-                else if (StringUtil2.IsNullOrEmpty(b.CC("OAuthVersion")))
+                else if (StringUtil2.IsNullOrEmpty(b.Get("OAuthVersion")))
                 {
                     b.Jl("OAuthVersion", "1.0");
                 }
-                if (StringUtil2.IsNullOrEmpty(b.CC("OAuthAccessToken")) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthAccessToken")))
+                if (StringUtil2.IsNullOrEmpty(b.Get("OAuthAccessToken")) && !StringUtil2.IsNullOrEmpty(e.Get("OAuthAccessToken")))
                 {
-                    b.Jl("OAuthAccessToken", e.CC("OAuthAccessToken"));
+                    b.Jl("OAuthAccessToken", e.Get("OAuthAccessToken"));
                 }
-                if (StringUtil2.IsNullOrEmpty(b.CC("OAuthRefreshToken")) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthRefreshToken")))
+                if (StringUtil2.IsNullOrEmpty(b.Get("OAuthRefreshToken")) && !StringUtil2.IsNullOrEmpty(e.Get("OAuthRefreshToken")))
                 {
-                    b.Jl("OAuthRefreshToken", e.CC("OAuthRefreshToken"));
+                    b.Jl("OAuthRefreshToken", e.Get("OAuthRefreshToken"));
                 }
-                if (StringUtil2.IsNullOrEmpty(b.CC("OAuthAccessTokenSecret")) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthAccessTokenSecret")))
+                if (StringUtil2.IsNullOrEmpty(b.Get("OAuthAccessTokenSecret")) && !StringUtil2.IsNullOrEmpty(e.Get("OAuthAccessTokenSecret")))
                 {
-                    b.Jl("OAuthAccessTokenSecret", e.CC("OAuthAccessTokenSecret"));
+                    b.Jl("OAuthAccessTokenSecret", e.Get("OAuthAccessTokenSecret"));
                 }
-                if (StringUtil2.IsNullOrEmpty(b.CC("OAuthClientId")) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthClientId")))
+                if (StringUtil2.IsNullOrEmpty(b.Get("OAuthClientId")) && !StringUtil2.IsNullOrEmpty(e.Get("OAuthClientId")))
                 {
-                    b.Jl("OAuthClientId", e.CC("OAuthClientId"));
+                    b.Jl("OAuthClientId", e.Get("OAuthClientId"));
                 }
-                if (StringUtil2.IsNullOrEmpty(b.CC("OAuthClientSecret")) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthClientSecret")))
+                if (StringUtil2.IsNullOrEmpty(b.Get("OAuthClientSecret")) && !StringUtil2.IsNullOrEmpty(e.Get("OAuthClientSecret")))
                 {
-                    b.Jl("OAuthClientSecret", e.CC("OAuthClientSecret"));
+                    b.Jl("OAuthClientSecret", e.Get("OAuthClientSecret"));
                 }
-                if (StringUtil2.IsNullOrEmpty(b.CC("CallbackUrl")) && !StringUtil2.IsNullOrEmpty(e.CC("CallbackUrl")))
+                if (StringUtil2.IsNullOrEmpty(b.Get("CallbackUrl")) && !StringUtil2.IsNullOrEmpty(e.Get("CallbackUrl")))
                 {
-                    b.Jl("CallbackUrl", e.CC("CallbackUrl"));
+                    b.Jl("CallbackUrl", e.Get("CallbackUrl"));
                 }
-                if (StringUtil2.IsNullOrEmpty(b.CC("OAuthAuthorizationUrl")) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthAuthorizationUrl")))
+                if (StringUtil2.IsNullOrEmpty(b.Get("OAuthAuthorizationUrl")) && !StringUtil2.IsNullOrEmpty(e.Get("OAuthAuthorizationUrl")))
                 {
-                    b.Jl("OAuthAuthorizationUrl", e.CC("OAuthAuthorizationUrl"));
+                    b.Jl("OAuthAuthorizationUrl", e.Get("OAuthAuthorizationUrl"));
                 }
-                if (StringUtil2.IsNullOrEmpty(b.CC("OAuthAccessTokenUrl")) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthAccessTokenUrl")))
+                if (StringUtil2.IsNullOrEmpty(b.Get("OAuthAccessTokenUrl")) && !StringUtil2.IsNullOrEmpty(e.Get("OAuthAccessTokenUrl")))
                 {
-                    b.Jl("OAuthAccessTokenUrl", e.CC("OAuthAccessTokenUrl"));
+                    b.Jl("OAuthAccessTokenUrl", e.Get("OAuthAccessTokenUrl"));
                 }
-                if (StringUtil2.IsNullOrEmpty(b.CC("OAuthRefreshTokenUrl")) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthRefreshTokenUrl")))
+                if (StringUtil2.IsNullOrEmpty(b.Get("OAuthRefreshTokenUrl")) && !StringUtil2.IsNullOrEmpty(e.Get("OAuthRefreshTokenUrl")))
                 {
-                    b.Jl("OAuthRefreshTokenUrl", e.CC("OAuthRefreshTokenUrl"));
+                    b.Jl("OAuthRefreshTokenUrl", e.Get("OAuthRefreshTokenUrl"));
                 }
-                if (StringUtil2.IsNullOrEmpty(b.CC("OAuthRequestTokenUrl")) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthRequestTokenUrl")))
+                if (StringUtil2.IsNullOrEmpty(b.Get("OAuthRequestTokenUrl")) && !StringUtil2.IsNullOrEmpty(e.Get("OAuthRequestTokenUrl")))
                 {
-                    b.Jl("OAuthRequestTokenUrl", e.CC("OAuthRequestTokenUrl"));
+                    b.Jl("OAuthRequestTokenUrl", e.Get("OAuthRequestTokenUrl"));
                 }
-                if (!StringUtil2.IsNullOrEmpty(e.CC("OAuthParams")))
+                if (!StringUtil2.IsNullOrEmpty(e.Get("OAuthParams")))
                 {
                     // OAuthParams is a comma-separated list of name=value pairs. A pair with no
                     // '=' or with nothing after it throws. For example, "scope=read,state=x" sets
                     // OAuthParam:scope and OAuthParam:state.
-                    g = StringUtil2.Split(e.CC("OAuthParams"), false, ",");
+                    g = StringUtil2.Split(e.Get("OAuthParams"), false, ",");
                     for (h = 0; h < g.Length; h++)
                     {
                         if (g[h].IndexOf("=") == -1 || g[h].IndexOf("=") == g[h].Length - 1)
@@ -913,34 +913,34 @@ namespace RssDataProvider
                         i = g[h];
                         j = i.Substring(0, g[h].IndexOf("="));
                         k = i.Substring(g[h].IndexOf("=") + 1, g[h].Length - g[h].IndexOf("=") - 1);
-                        if (StringUtil2.IsNullOrEmpty(b.CC("OAuthParam:" + j)))
+                        if (StringUtil2.IsNullOrEmpty(b.Get("OAuthParam:" + j)))
                         {
                             b.Jl("OAuthParam:" + j, k);
                         }
                     }
                 }
-                l = b.CC("GrantType");
-                if (StringUtil2.IsNullOrEmpty(l) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthGrantType")))
+                l = b.Get("GrantType");
+                if (StringUtil2.IsNullOrEmpty(l) && !StringUtil2.IsNullOrEmpty(e.Get("OAuthGrantType")))
                 {
                     // A grant type taken from the connection is stored in upper case.
-                    l = e.CC("OAuthGrantType").ToUpper();
+                    l = e.Get("OAuthGrantType").ToUpper();
                     b.Jl("GrantType", l);
                 }
                 // User and password are copied only for the password grant.
                 if (!StringUtil2.IsNullOrEmpty(l) && StringUtil.EqualsIgnoreCase(l, "PASSWORD"))
                 {
-                    if (StringUtil2.IsNullOrEmpty(b.CC("user")) && !StringUtil2.IsNullOrEmpty(e.CC("User")))
+                    if (StringUtil2.IsNullOrEmpty(b.Get("user")) && !StringUtil2.IsNullOrEmpty(e.Get("User")))
                     {
-                        b.Jl("user", e.CC("User"));
+                        b.Jl("user", e.Get("User"));
                     }
-                    if (StringUtil2.IsNullOrEmpty(b.CC("password")) && !StringUtil2.IsNullOrEmpty(e.CC("Password")))
+                    if (StringUtil2.IsNullOrEmpty(b.Get("password")) && !StringUtil2.IsNullOrEmpty(e.Get("Password")))
                     {
-                        b.Jl("password", e.CC("Password"));
+                        b.Jl("password", e.Get("Password"));
                     }
                 }
-                if (StringUtil2.IsNullOrEmpty(b.CC("otheroptions")) && !StringUtil2.IsNullOrEmpty(e.CC("OAuthOptions")))
+                if (StringUtil2.IsNullOrEmpty(b.Get("otheroptions")) && !StringUtil2.IsNullOrEmpty(e.Get("OAuthOptions")))
                 {
-                    b.Jl("otheroptions", e.CC("OAuthOptions"));
+                    b.Jl("otheroptions", e.Get("OAuthOptions"));
                 }
                 StringUtil2.FillMissing(b, e);
             }
@@ -965,13 +965,13 @@ namespace RssDataProvider
             // connection values.
             d.CF(a.vU());
             OAuthSettingsCopier.CopyConnectionOptions(a, d);
-            if (StringUtil2.IsNullOrEmpty(d.CC("granttype")))
+            if (StringUtil2.IsNullOrEmpty(d.Get("granttype")))
             {
                 // The code grant is the default when no grant type is given.
                 d.Jl("granttype", "CODE");
             }
             OAuthSigner.a(d);
-            if (StringUtil2.IsNullOrEmpty(d.CC("OAuthAccessTokenUrl")))
+            if (StringUtil2.IsNullOrEmpty(d.Get("OAuthAccessTokenUrl")))
             {
                 throw new CacheException("OAuthOps", "The attribute OAuthAccessTokenUrl is required by GetAccessToken.");
             }

@@ -35,7 +35,6 @@ namespace RssDataProvider
             List<string> v;
             return name != null && values.TryGetValue(Norm(name), out v) && v.Count > 0 ? v[0] : null;
         }
-        public string CC(string name) => Get(name);
         public string GetConnectionProperty(string name) => Get(name);
 
         /// <summary>The value at an index of a name, or null.</summary>

@@ -41,16 +41,16 @@ namespace RssDataProvider
             };
             foreach (string[] n in names)
             {
-                if (!StringUtil2.IsNullOrEmpty(d.CC(n[0])) && StringUtil2.IsNullOrEmpty(d.CC(n[1])))
+                if (!StringUtil2.IsNullOrEmpty(d.Get(n[0])) && StringUtil2.IsNullOrEmpty(d.Get(n[1])))
                 {
-                    d.Jl(n[1], d.CC(n[0]));
+                    d.Jl(n[1], d.Get(n[0]));
                 }
             }
             foreach (string name in d.GetNames())
             {
                 if (name.StartsWith("OAuthParam:", StringComparison.OrdinalIgnoreCase))
                 {
-                    d.Jl("param:" + name.Substring(11), d.CC(name));
+                    d.Jl("param:" + name.Substring(11), d.Get(name));
                 }
             }
         }
