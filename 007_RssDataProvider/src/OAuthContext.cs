@@ -788,7 +788,7 @@ namespace RssDataProvider
             oAuthContext.SetSignMethod(configuration.Get("sign_method"));
             oAuthContext.SetGrantType(configuration.Get("grant_type"));
             oAuthContext.SetPostData(configuration.Get("post_data"));
-            oAuthContext.SetParameters(StringUtil2.GetPrefixedValues(configuration.vU(), "param:*"));
+            oAuthContext.SetParameters(StringUtil2.GetPrefixedValues(configuration.GetSettings(), "param:*"));
             {
                 if (!StringUtil2.IsNullOrEmpty(configuration.Get("state")))
                 {

@@ -841,7 +841,7 @@ namespace RssDataProvider
     {
         public static void CopyConnectionOptions(ConfigSource a, ConfigReader b)
         {
-            IStringExpander d = (IStringExpander)a.Ce("language.service");
+            IStringExpander d = (IStringExpander)a.GetObject("language.service");
             ConfigReader e = (ConfigReader)d.Lookup("_connection");
             string[] g;
             int h;
@@ -963,7 +963,7 @@ namespace RssDataProvider
             ConfigReader d = a.vg();
             // The settings are loaded before the connection is merged, so explicit inputs win over
             // connection values.
-            d.CF(a.vU());
+            d.CF(a.GetSettings());
             OAuthSettingsCopier.CopyConnectionOptions(a, d);
             if (StringUtil2.IsNullOrEmpty(d.Get("granttype")))
             {
@@ -1026,11 +1026,11 @@ namespace RssDataProvider
             }
             if (!StringUtil2.IsNullOrEmpty(e.GetToken()))
             {
-                a.AC("OAuthAccessToken", e.GetToken());
+                a.Add("OAuthAccessToken", e.GetToken());
             }
             if (!StringUtil2.IsNullOrEmpty(e.GetTokenSecret()))
             {
-                a.AC("OAuthAccessTokenSecret", e.GetTokenSecret());
+                a.Add("OAuthAccessTokenSecret", e.GetTokenSecret());
             }
             n = e.GetParameters().GetCursor();
             while (n.MoveNext())
@@ -1040,18 +1040,18 @@ namespace RssDataProvider
                 // server parameter is sent as OAuthParam:name.
                 if (StringUtil.EqualsIgnoreCase(o, "expires_in"))
                 {
-                    a.AC("ExpiresIn", (string)e.GetParameters().Get(o));
+                    a.Add("ExpiresIn", (string)e.GetParameters().Get(o));
                 }
                 else if (StringUtil.EqualsIgnoreCase(o, "refresh_token"))
                 {
-                    a.AC("OAuthRefreshToken", (string)e.GetParameters().Get(o));
+                    a.Add("OAuthRefreshToken", (string)e.GetParameters().Get(o));
                 }
                 else
                 {
-                    a.AC("OAuthParam:" + o, (string)e.GetParameters().Get(o));
+                    a.Add("OAuthParam:" + o, (string)e.GetParameters().Get(o));
                 }
             }
-            a.vt();
+            a.PushRow();
         }
 
         /// <summary>

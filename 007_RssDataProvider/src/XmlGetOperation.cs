@@ -111,9 +111,9 @@ namespace RssDataProvider
 
 			global::ItemList<string> repeatelements = new global::ItemList<string>();
 
-			for (int i = 0; i < p.vU().CB("repeatelement"); i++)
+			for (int i = 0; i < p.GetSettings().CB("repeatelement"); i++)
 			{
-				repeatelements.Add(p.Av("repeatelement", i));
+				repeatelements.Add(p.GetAt("repeatelement", i));
 			}
 
 			bool indexparentchildren = StringUtil2.ToBoolean(p.Get("indexparentnodes"), true);
@@ -121,9 +121,9 @@ namespace RssDataProvider
 
 			global::ItemList<string> subrepeatelements = new global::ItemList<string>();
 
-			for (int i = 0; i < p.vU().CB("subrepeatelement"); i++)
+			for (int i = 0; i < p.GetSettings().CB("subrepeatelement"); i++)
 			{
-				subrepeatelements.Add(p.Av("subrepeatelement", i));
+				subrepeatelements.Add(p.GetAt("subrepeatelement", i));
 			}
 
 			Handler.s(subrepeatelements);
@@ -240,25 +240,25 @@ namespace RssDataProvider
 
 			for (int i = 0; i < ColumnNames.Length; i++)
 			{
-				p.vp().Cd("*");
-				p.AC("ColumnName", safeColName(ColumnNames[i]));
-				p.AC("TableName", p.Get("TableName"));
-				p.AC("IsKey", "false");
-				p.AC("DataTypeName", TypeMapper.GetTypeName(ColumnNames[i]));
-				p.AC("ColumnSize", TypeMapper.GetFieldSize(ColumnNames[i]) + "");
-				p.AC("Required", "false");
-				p.AC("IsReadOnly", "false");
-				p.AC("Description", "This is a generated column, no description is available.");
-				p.AC("other:xPath", cleanPath(ColumnNames[i]));
+				p.GetOutput().Cd("*");
+				p.Add("ColumnName", safeColName(ColumnNames[i]));
+				p.Add("TableName", p.Get("TableName"));
+				p.Add("IsKey", "false");
+				p.Add("DataTypeName", TypeMapper.GetTypeName(ColumnNames[i]));
+				p.Add("ColumnSize", TypeMapper.GetFieldSize(ColumnNames[i]) + "");
+				p.Add("Required", "false");
+				p.Add("IsReadOnly", "false");
+				p.Add("Description", "This is a generated column, no description is available.");
+				p.Add("other:xPath", cleanPath(ColumnNames[i]));
 
 				tempBool = DelimitedColumns.ContainsKey(ColumnNames[i]);
 				if (tempBool)
 				{
-					p.AC("other:valueFormat", "delimited");
+					p.Add("other:valueFormat", "delimited");
 				}
 
-				p.AC("@isschema", "true");
-				p.vt();
+				p.Add("@isschema", "true");
+				p.PushRow();
 			}
 		}
 

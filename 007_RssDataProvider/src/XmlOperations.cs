@@ -29,13 +29,13 @@ if(!StringUtil2.IsNullOrEmpty(handle))
 StringList<string> paths=XPathHelper.SelectNodes(XmlHandles.GetReader(source,handle),xpath,recurse);
 for(var i=0;i<paths.Size();i++)
 {
-source.AC("xpath",paths.Get(i));
-source.vt();
+source.Add("xpath",paths.Get(i));
+source.PushRow();
 }
 }
 else
 {
-object previous=source.CX("_xml");
+object previous=source.GetObject("_xml");
 XmlReaderHandle reader=(XmlReaderHandle)(previous);
 string uri=source.Get("uri");
 string text=source.Get("text");
@@ -61,15 +61,15 @@ try
 {
 string basePath=handle==null?reader.GetCurrentBaseUri():"/";
 StringList<string> paths=XPathHelper.SelectNodes(reader,xpath,recurse);
-source.AU("_xml",reader);
+source.SetObject("_xml",reader);
 try
 {
 for(int i=0;i<paths.Size();i++)
 {
 reader.SetCurrentBaseUri(paths.Get(i));
-source.AC("xpath",paths.Get(i));
-source.AC("xname",reader.GetCurrentName());
-source.vt();
+source.Add("xpath",paths.Get(i));
+source.Add("xname",reader.GetCurrentName());
+source.PushRow();
 if(basePath!=null)
 reader.SetCurrentBaseUri(basePath);
 }
@@ -78,7 +78,7 @@ finally
 {
 if(basePath!=null)
 reader.SetCurrentBaseUri(basePath);
-source.AU("_xml",previous);
+source.SetObject("_xml",previous);
 }
 }
 finally
@@ -189,7 +189,7 @@ public void Execute(ConfigSource source)
 Request=source;
 if(StringUtil2.ToBoolean(source.Get("parsedata"),true))
 {
-PushResponseHeaders=source.vS("pushresponseheader")>0;
+PushResponseHeaders=source.Count("pushresponseheader")>0;
 PushRowsNext=StringUtil2.ToBoolean(source.Get("pushrowsnext"),false);
 this.Limit=StringUtil2.ToInt(source.Get("Limit"),0);
 int i=StringUtil2.ToInt(source.Get("PageSize"),1000);
@@ -209,37 +209,37 @@ Handler.o(StringUtil2.ToBoolean(source.Get("outputprefix"),false));
 Handler.Rn(StringUtil2.ToBoolean(source.Get("pushrepeatelementorder"),false));
 Handler.Rb(StringUtil2.ToBoolean(source.Get("pushrowifmissingsubrepeat"),true));
 ColumnMap elementMap=new ColumnMap();
-if(source.vS("elementmappath")!=source.vS("elementmapname"))
+if(source.Count("elementmappath")!=source.Count("elementmapname"))
 throw new CacheException("XMLGetOps","You must specify an elementmappath for each elementmapname, and vice versa.");
-for(i=0;i<source.vU().CB("elementmappath");i++)
-elementMap.Put(source.Av("elementmappath",i),source.Av("elementmapname",i));
+for(i=0;i<source.GetSettings().CB("elementmappath");i++)
+elementMap.Put(source.GetAt("elementmappath",i),source.GetAt("elementmapname",i));
 ColumnMap arrayMap=new ColumnMap();
-if(source.vS("elementarraymappath")!=source.vS("elementarraymapname"))
+if(source.Count("elementarraymappath")!=source.Count("elementarraymapname"))
 throw new CacheException("XMLGetOps","You must specify an elementarraymappath for each elementarraymapname, and vice versa.");
-for(i=0;i<source.vS("elementarraymappath");i++)
-arrayMap.Put(source.Av("elementarraymappath",i),source.Av("elementarraymapname",i));
+for(i=0;i<source.Count("elementarraymappath");i++)
+arrayMap.Put(source.GetAt("elementarraymappath",i),source.GetAt("elementarraymapname",i));
 Handler.RM(arrayMap);
 AggregateMap=new ColumnMap();
-if(source.vS("aggregatepath")!=source.vS("aggregatename"))
+if(source.Count("aggregatepath")!=source.Count("aggregatename"))
 throw new CacheException("XMLGetOps","You must specify an aggregatepath for each aggregatename, and vice versa.");
-for(i=0;i<source.vS("aggregatepath");i++)
-AggregateMap.Put(source.Av("aggregatepath",i),source.Av("aggregatename",i));
+for(i=0;i<source.Count("aggregatepath");i++)
+AggregateMap.Put(source.GetAt("aggregatepath",i),source.GetAt("aggregatename",i));
 Handler.RR(AggregateMap);
 Handler.RH(StringUtil2.IfEmpty(source.Get("aggregateformat"),DataPusher.F));
 ColumnMap delimitedMap=new ColumnMap();
-if(source.vS("delimitedpath")!=source.vS("delimitedname"))
+if(source.Count("delimitedpath")!=source.Count("delimitedname"))
 throw new CacheException("XMLGetOps","You must specify a delimitedpath for each delimitedname, and vice versa.");
-for(i=0;i<source.vS("delimitedpath");i++)
-delimitedMap.Put(source.Av("delimitedpath",i),source.Av("delimitedname",i));
+for(i=0;i<source.Count("delimitedpath");i++)
+delimitedMap.Put(source.GetAt("delimitedpath",i),source.GetAt("delimitedname",i));
 Handler.RK(delimitedMap);
 Handler.RJ(StringUtil2.IfEmpty(source.Get("fielddelimiter"),","));
 SplitAggregates=new TypeMap<string,string>();
-if(source.vS("splitaggregatepath")!=source.vS("splitaggregatename"))
+if(source.Count("splitaggregatepath")!=source.Count("splitaggregatename"))
 throw new CacheException("XMLGetOps","You must specify a splitaggregatepath for each splitaggregatename, and vice versa.");
-for(i=0;i<source.vS("splitaggregatepath");i++)
+for(i=0;i<source.Count("splitaggregatepath");i++)
 {
-if(!SplitAggregates.ContainsKey(source.Av("splitaggregatepath",i)))
-SplitAggregates.Put(source.Av("splitaggregatepath",i),source.Av("splitaggregatename",i));
+if(!SplitAggregates.ContainsKey(source.GetAt("splitaggregatepath",i)))
+SplitAggregates.Put(source.GetAt("splitaggregatepath",i),source.GetAt("splitaggregatename",i));
 }
 if(!StringUtil2.IsNullOrEmpty(source.Get("resultcodexpath")))
 elementMap.Put(source.Get("resultcodexpath"),"resultcodexpath");
@@ -248,12 +248,12 @@ elementMap.Put(source.Get("resultsuccesscode"),"resultsuccesscode");
 if(!StringUtil2.IsNullOrEmpty(source.Get("")))
 elementMap.Put(source.Get(""),"errormsgxpath");
 ItemList<string> repeatElements=new ItemList<string>();
-for(i=0;i<source.vU().CB("repeatelement");i++)
-repeatElements.Add(source.Av("repeatelement",i));
+for(i=0;i<source.GetSettings().CB("repeatelement");i++)
+repeatElements.Add(source.GetAt("repeatelement",i));
 Handler.c(StringUtil2.ToBoolean(source.Get("indexparentnodes"),true));
 ItemList<string> subRepeatElements=new ItemList<string>();
-for(i=0;i<source.vU().CB("subrepeatelement");i++)
-subRepeatElements.Add(source.Av("subrepeatelement",i));
+for(i=0;i<source.GetSettings().CB("subrepeatelement");i++)
+subRepeatElements.Add(source.GetAt("subrepeatelement",i));
 Handler.s(subRepeatElements);
 
 Handler.T(elementMap,repeatElements,StringUtil2.ToBoolean(source.Get("getallrepeatelementtags"),true));
@@ -286,22 +286,22 @@ return;
 bool useVector=StringUtil2.ToBoolean(Request.Get("usevectoritems"),false);
 if(PushRowsNext)
 item.Jn("rows@next",StringUtil2.FromInt(RowCount));
-ConfigReader row=Request.vp();
+ConfigReader row=Request.GetOutput();
 row.CU(useVector);
 row.Cd("*");
 row.CF(item);
 if(base.HttpConnection!=null && PushResponseHeaders)
 {
-for(int i=0;i<Request.vS("pushresponseheader");i++)
+for(int i=0;i<Request.Count("pushresponseheader");i++)
 {
-string header=Request.Av("pushresponseheader",i).ToLower();
+string header=Request.GetAt("pushresponseheader",i).ToLower();
 row.Jl("header:"+header,(string)base.HttpConnection.G().Get(header));
 }
 }
-int aggregateCount=Request.vS("aggregatename");
+int aggregateCount=Request.Count("aggregatename");
 for(int i=0;i<aggregateCount;i++)
 {
-string name=StringUtil2.IfEmpty(Request.Av("aggregatename",i),"").ToLower();
+string name=StringUtil2.IfEmpty(Request.GetAt("aggregatename",i),"").ToLower();
 bool found=false;
 int index=-1;
 if(useVector)
@@ -314,7 +314,7 @@ else if(row.CB(name)>0)
 found=true;
 if(!found)
 continue;
-string aggregateName=Request.Av("aggregatename",i).ToLower();
+string aggregateName=Request.GetAt("aggregatename",i).ToLower();
 TextBuilder builder=new TextBuilder();
 int valueCount=useVector?row.CB(index):row.CB(name);
 for(int j=0;j<valueCount;j++)
@@ -337,7 +337,7 @@ row.Jl(SplitAggregates.Get(key),row.JO(name,j));
 if(SplitAggregates.ContainsKey(aggregateName))
 row.Jl(SplitAggregates.Get(aggregateName),builder.ToString());
 }
-Request.vt();
+Request.PushRow();
 }
 }
 }
@@ -368,8 +368,8 @@ handle=XmlHandles.RegisterHandle(mode,source.Get("uri"),source.Get("schemafile")
 }
 else if(!StringUtil2.IsNullOrEmpty(text))
 handle=XmlHandles.RegisterHandle(3,text,source.Get("schemafile"),source);
-source.AC("handle",handle);
-source.vt();
+source.Add("handle",handle);
+source.PushRow();
 }
 }
 internal class XmlDomSearchOperation:IOperation
@@ -389,7 +389,7 @@ public void Execute(ConfigSource source)
 {
 string handle=null;
 bool recurse=StringUtil2.ToBoolean(source.Get("recursenodes"),false);
-object previous=source.CX("_xml");
+object previous=source.GetObject("_xml");
 XmlReaderHandle reader=(XmlReaderHandle)(previous);
 string uri=source.Get("uri");
 string text=source.Get("text");
@@ -433,15 +433,15 @@ try
 {
 string basePath=handle==null?reader.GetCurrentBaseUri():"/";
 StringList<string> paths=XPathHelper.SelectNodes(reader,source.Get("xpath"),recurse);
-source.AU("_xml",reader);
+source.SetObject("_xml",reader);
 try
 {
 for(int i=0;i<paths.Size();i++)
 {
 reader.SetCurrentBaseUri(paths.Get(i));
-source.AC("xpath",paths.Get(i));
-source.AC("xname",reader.GetCurrentName());
-source.vt();
+source.Add("xpath",paths.Get(i));
+source.Add("xname",reader.GetCurrentName());
+source.PushRow();
 if(basePath!=null)
 reader.SetCurrentBaseUri(basePath);
 }
@@ -450,7 +450,7 @@ finally
 {
 if(basePath!=null)
 reader.SetCurrentBaseUri(basePath);
-source.AU("_xml",previous);
+source.SetObject("_xml",previous);
 }
 }
 finally
@@ -848,7 +848,7 @@ positions[0]=this.matchCounts[0]=0;
 depth=0;
 try
 {
-target.AU("_xml",this);
+target.SetObject("_xml",this);
 if(fromUri)
 EndElement(DocumentUri);
 else
@@ -857,7 +857,7 @@ CloseDocument();
 }
 finally
 {
-target.AU("_xml",previous);
+target.SetObject("_xml",previous);
 }
 }
 public override void OnElementBegin(string namespaceUri,string prefix,string name,bool flag)
@@ -884,9 +884,9 @@ string path=pathBuilder.ToString();
 SetCurrentBaseUri(path);
 try
 {
-source.AC("xpath",path);
-source.AC("xname",name);
-source.vt();
+source.Add("xpath",path);
+source.Add("xname",name);
+source.PushRow();
 }
 catch(System.Exception ex)
 {

@@ -91,28 +91,28 @@ namespace RssDataProvider
 				int i;
 				int len;
 
-				len = p.vS("name");
+				len = p.Count("name");
 
 				for (i = 0; i < len; i++)
 				{
-					names.Add(p.Av("name", i));
+					names.Add(p.GetAt("name", i));
 				}
 
 				StringList<string> values = new StringList<string>();
 
-				len = p.vS("value");
+				len = p.Count("value");
 
 				for (i = 0; i < len; i++)
 				{
-					values.Add(p.Av("value", i));
+					values.Add(p.GetAt("value", i));
 				}
 
 				StringList<string> namespaces = new StringList<string>();
-				len = p.vS("namespace");
+				len = p.Count("namespace");
 
 				for (i = 0; i < len; i++)
 				{
-					namespaces.Add(p.Av("namespace", i));
+					namespaces.Add(p.GetAt("namespace", i));
 				}
 
 

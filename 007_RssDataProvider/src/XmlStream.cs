@@ -611,13 +611,13 @@ namespace RssDataProvider
 			while (xml.V())
 			{
 				this.RegisterPageProvider();
-				IConnectionSettings2 msg = sink.vp();
+				IConnectionSettings2 msg = sink.GetOutput();
 				msg.CU(true);
 				msg.CK(xml.P());
 				msg.Cp(xml.x());
 				if (background == null)
 				{
-					sink.vt();
+					sink.PushRow();
 				}
 				else
 				{
@@ -633,7 +633,7 @@ namespace RssDataProvider
 		 {
 			if (!xmlns_done && !JsonText.IsNullOrEmpty(m_MostRecentNS))
 			{
-				IAliasRegistry fo = (IAliasRegistry)sink.CX("PAGEPROVIDER");
+				IAliasRegistry fo = (IAliasRegistry)sink.GetObject("PAGEPROVIDER");
 				fo.Register(JsonText.NamespaceAlias(m_NameSpace, m_MostRecentNS));
 				xmlns_done = true;
 			}

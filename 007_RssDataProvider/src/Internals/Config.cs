@@ -191,19 +191,14 @@ namespace RssDataProvider
         public string Get(string name) => input.Get(name);
         public string vI(string name) => Get(name);
         public string GetAt(string name, int i) => input.JO(name, i);
-        public string Av(string name, int i) => GetAt(name, i);
         public int Count(string name) => input.CB(name);
-        public int vS(string name) => Count(name);
         public ConfigReader GetSettings() => input;
-        public ConfigReader vU() => input;
         /// <summary>A copy of the inputs, to change without touching them.</summary>
         public ConfigReader vg() => new ConfigReader(input);
         public ConfigReader GetOutput() => output;
-        public ConfigReader vp() => output;
 
         /// <summary>Adds a value to the output row.</summary>
         public void Add(string name, string value) => output.Add(name, value);
-        public void AC(string name, string value) => Add(name, value);
         public void SetAt(string name, string value, int i) => output.SetAt(name, value, i);
 
         /// <summary>Hands the output row to the sink and starts a new one.</summary>
@@ -213,17 +208,13 @@ namespace RssDataProvider
             output = new ConfigReader();
             if (sink != null) sink.AddRow(row);
         }
-        public void vt() => PushRow();
 
         public object GetObject(string name)
         {
             object o;
             return name != null && objects.TryGetValue(name, out o) ? o : null;
         }
-        public object CX(string name) => GetObject(name);
-        public object Ce(string name) => GetObject(name);
         public void SetObject(string name, object value) { objects[name] = value; }
-        public void AU(string name, object value) => SetObject(name, value);
 
         /// <summary>Runs an operation on the given inputs; each row it pushes goes to the sink.</summary>
         public void Exec(IOperation operation, ConfigReader inputs, IResultSink rows)

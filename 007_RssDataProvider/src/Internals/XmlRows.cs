@@ -99,7 +99,7 @@ namespace RssDataProvider
         {
             lock (gate)
             {
-                sink.vt();
+                sink.PushRow();
             }
         }
     }
