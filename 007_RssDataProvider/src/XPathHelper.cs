@@ -849,54 +849,54 @@ namespace RssDataProvider
             if (e != null)
             {
                 // The connection object is always copied, overwriting any value on the operation.
-                b.Jl("connectionobject", e.Get("connectionobject"));
+                b.Push("connectionobject", e.Get("connectionobject"));
                 if (StringUtil2.IsNullOrEmpty(b.Get("OAuthVersion")) && !StringUtil2.IsNullOrEmpty(e.Get("OAuthVersion")))
                 {
-                    b.Jl("OAuthVersion", e.Get("OAuthVersion"));
+                    b.Push("OAuthVersion", e.Get("OAuthVersion"));
                 }
                 else if (StringUtil2.IsNullOrEmpty(b.Get("OAuthVersion")))
                 {
-                    b.Jl("OAuthVersion", "1.0");
+                    b.Push("OAuthVersion", "1.0");
                 }
                 if (StringUtil2.IsNullOrEmpty(b.Get("OAuthAccessToken")) && !StringUtil2.IsNullOrEmpty(e.Get("OAuthAccessToken")))
                 {
-                    b.Jl("OAuthAccessToken", e.Get("OAuthAccessToken"));
+                    b.Push("OAuthAccessToken", e.Get("OAuthAccessToken"));
                 }
                 if (StringUtil2.IsNullOrEmpty(b.Get("OAuthRefreshToken")) && !StringUtil2.IsNullOrEmpty(e.Get("OAuthRefreshToken")))
                 {
-                    b.Jl("OAuthRefreshToken", e.Get("OAuthRefreshToken"));
+                    b.Push("OAuthRefreshToken", e.Get("OAuthRefreshToken"));
                 }
                 if (StringUtil2.IsNullOrEmpty(b.Get("OAuthAccessTokenSecret")) && !StringUtil2.IsNullOrEmpty(e.Get("OAuthAccessTokenSecret")))
                 {
-                    b.Jl("OAuthAccessTokenSecret", e.Get("OAuthAccessTokenSecret"));
+                    b.Push("OAuthAccessTokenSecret", e.Get("OAuthAccessTokenSecret"));
                 }
                 if (StringUtil2.IsNullOrEmpty(b.Get("OAuthClientId")) && !StringUtil2.IsNullOrEmpty(e.Get("OAuthClientId")))
                 {
-                    b.Jl("OAuthClientId", e.Get("OAuthClientId"));
+                    b.Push("OAuthClientId", e.Get("OAuthClientId"));
                 }
                 if (StringUtil2.IsNullOrEmpty(b.Get("OAuthClientSecret")) && !StringUtil2.IsNullOrEmpty(e.Get("OAuthClientSecret")))
                 {
-                    b.Jl("OAuthClientSecret", e.Get("OAuthClientSecret"));
+                    b.Push("OAuthClientSecret", e.Get("OAuthClientSecret"));
                 }
                 if (StringUtil2.IsNullOrEmpty(b.Get("CallbackUrl")) && !StringUtil2.IsNullOrEmpty(e.Get("CallbackUrl")))
                 {
-                    b.Jl("CallbackUrl", e.Get("CallbackUrl"));
+                    b.Push("CallbackUrl", e.Get("CallbackUrl"));
                 }
                 if (StringUtil2.IsNullOrEmpty(b.Get("OAuthAuthorizationUrl")) && !StringUtil2.IsNullOrEmpty(e.Get("OAuthAuthorizationUrl")))
                 {
-                    b.Jl("OAuthAuthorizationUrl", e.Get("OAuthAuthorizationUrl"));
+                    b.Push("OAuthAuthorizationUrl", e.Get("OAuthAuthorizationUrl"));
                 }
                 if (StringUtil2.IsNullOrEmpty(b.Get("OAuthAccessTokenUrl")) && !StringUtil2.IsNullOrEmpty(e.Get("OAuthAccessTokenUrl")))
                 {
-                    b.Jl("OAuthAccessTokenUrl", e.Get("OAuthAccessTokenUrl"));
+                    b.Push("OAuthAccessTokenUrl", e.Get("OAuthAccessTokenUrl"));
                 }
                 if (StringUtil2.IsNullOrEmpty(b.Get("OAuthRefreshTokenUrl")) && !StringUtil2.IsNullOrEmpty(e.Get("OAuthRefreshTokenUrl")))
                 {
-                    b.Jl("OAuthRefreshTokenUrl", e.Get("OAuthRefreshTokenUrl"));
+                    b.Push("OAuthRefreshTokenUrl", e.Get("OAuthRefreshTokenUrl"));
                 }
                 if (StringUtil2.IsNullOrEmpty(b.Get("OAuthRequestTokenUrl")) && !StringUtil2.IsNullOrEmpty(e.Get("OAuthRequestTokenUrl")))
                 {
-                    b.Jl("OAuthRequestTokenUrl", e.Get("OAuthRequestTokenUrl"));
+                    b.Push("OAuthRequestTokenUrl", e.Get("OAuthRequestTokenUrl"));
                 }
                 if (!StringUtil2.IsNullOrEmpty(e.Get("OAuthParams")))
                 {
@@ -915,7 +915,7 @@ namespace RssDataProvider
                         k = i.Substring(g[h].IndexOf("=") + 1, g[h].Length - g[h].IndexOf("=") - 1);
                         if (StringUtil2.IsNullOrEmpty(b.Get("OAuthParam:" + j)))
                         {
-                            b.Jl("OAuthParam:" + j, k);
+                            b.Push("OAuthParam:" + j, k);
                         }
                     }
                 }
@@ -924,23 +924,23 @@ namespace RssDataProvider
                 {
                     // A grant type taken from the connection is stored in upper case.
                     l = e.Get("OAuthGrantType").ToUpper();
-                    b.Jl("GrantType", l);
+                    b.Push("GrantType", l);
                 }
                 // User and password are copied only for the password grant.
                 if (!StringUtil2.IsNullOrEmpty(l) && StringUtil.EqualsIgnoreCase(l, "PASSWORD"))
                 {
                     if (StringUtil2.IsNullOrEmpty(b.Get("user")) && !StringUtil2.IsNullOrEmpty(e.Get("User")))
                     {
-                        b.Jl("user", e.Get("User"));
+                        b.Push("user", e.Get("User"));
                     }
                     if (StringUtil2.IsNullOrEmpty(b.Get("password")) && !StringUtil2.IsNullOrEmpty(e.Get("Password")))
                     {
-                        b.Jl("password", e.Get("Password"));
+                        b.Push("password", e.Get("Password"));
                     }
                 }
                 if (StringUtil2.IsNullOrEmpty(b.Get("otheroptions")) && !StringUtil2.IsNullOrEmpty(e.Get("OAuthOptions")))
                 {
-                    b.Jl("otheroptions", e.Get("OAuthOptions"));
+                    b.Push("otheroptions", e.Get("OAuthOptions"));
                 }
                 StringUtil2.FillMissing(b, e);
             }
@@ -968,7 +968,7 @@ namespace RssDataProvider
             if (StringUtil2.IsNullOrEmpty(d.Get("granttype")))
             {
                 // The code grant is the default when no grant type is given.
-                d.Jl("granttype", "CODE");
+                d.Push("granttype", "CODE");
             }
             OAuthSigner.a(d);
             if (StringUtil2.IsNullOrEmpty(d.Get("OAuthAccessTokenUrl")))

@@ -240,7 +240,7 @@ namespace RssDataProvider
 
 			for (int i = 0; i < ColumnNames.Length; i++)
 			{
-				p.GetOutput().Cd("*");
+				p.GetOutput().Remove("*");
 				p.Add("ColumnName", safeColName(ColumnNames[i]));
 				p.Add("TableName", p.Get("TableName"));
 				p.Add("IsKey", "false");

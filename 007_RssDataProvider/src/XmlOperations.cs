@@ -285,17 +285,17 @@ return;
 }
 bool useVector=StringUtil2.ToBoolean(Request.Get("usevectoritems"),false);
 if(PushRowsNext)
-item.Jn("rows@next",StringUtil2.FromInt(RowCount));
+item.Push("rows@next",StringUtil2.FromInt(RowCount));
 ConfigReader row=Request.GetOutput();
 row.CU(useVector);
-row.Cd("*");
+row.Remove("*");
 row.CF(item);
 if(base.HttpConnection!=null && PushResponseHeaders)
 {
 for(int i=0;i<Request.Count("pushresponseheader");i++)
 {
 string header=Request.GetAt("pushresponseheader",i).ToLower();
-row.Jl("header:"+header,(string)base.HttpConnection.G().Get(header));
+row.Push("header:"+header,(string)base.HttpConnection.G().Get(header));
 }
 }
 int aggregateCount=Request.Count("aggregatename");
@@ -329,13 +329,13 @@ string key=aggregateName+"["+j+"]";
 if(SplitAggregates.ContainsKey(key))
 {
 if(useVector)
-row.Jl(SplitAggregates.Get(key),row.JO(index,j));
+row.Push(SplitAggregates.Get(key),row.JO(index,j));
 else
-row.Jl(SplitAggregates.Get(key),row.JO(name,j));
+row.Push(SplitAggregates.Get(key),row.JO(name,j));
 }
 }
 if(SplitAggregates.ContainsKey(aggregateName))
-row.Jl(SplitAggregates.Get(aggregateName),builder.ToString());
+row.Push(SplitAggregates.Get(aggregateName),builder.ToString());
 }
 Request.PushRow();
 }

@@ -68,8 +68,6 @@ namespace RssDataProvider
             v.Clear();
             v.Add(value);
         }
-        public void Jl(string name, string value) => Push(name, value);
-        public void Jn(string name, string value) => Push(name, value);
 
         /// <summary>Adds one more value to a name.</summary>
         public void Add(string name, string value)
@@ -109,7 +107,6 @@ namespace RssDataProvider
                 names.RemoveAll(n => string.Equals(n, name, StringComparison.OrdinalIgnoreCase));
             }
         }
-        public void Cd(string name) => Remove(name);
 
         /// <summary>Copies every name and value of another row into this one.</summary>
         public void CF(ConfigReader other)

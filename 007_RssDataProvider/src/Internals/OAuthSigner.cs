@@ -43,14 +43,14 @@ namespace RssDataProvider
             {
                 if (!StringUtil2.IsNullOrEmpty(d.Get(n[0])) && StringUtil2.IsNullOrEmpty(d.Get(n[1])))
                 {
-                    d.Jl(n[1], d.Get(n[0]));
+                    d.Push(n[1], d.Get(n[0]));
                 }
             }
             foreach (string name in d.GetNames())
             {
                 if (name.StartsWith("OAuthParam:", StringComparison.OrdinalIgnoreCase))
                 {
-                    d.Jl("param:" + name.Substring(11), d.Get(name));
+                    d.Push("param:" + name.Substring(11), d.Get(name));
                 }
             }
         }

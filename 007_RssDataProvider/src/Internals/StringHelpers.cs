@@ -239,7 +239,7 @@ namespace RssDataProvider
         {
             foreach (string name in source.GetNames())
             {
-                if (IsNullOrEmpty(target.Get(name))) target.Jl(name, source.Get(name));
+                if (IsNullOrEmpty(target.Get(name))) target.Push(name, source.Get(name));
             }
         }
 
