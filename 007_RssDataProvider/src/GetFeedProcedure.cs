@@ -53,9 +53,9 @@ namespace RssDataProvider
                     string path = column.Get("other:xPath").Substring(ItemPath.Length + 1);
                     value = p_Row.Get(path);
                     // A repeated tag (several categories) gives all its values, one a line.
-                    for (int i = 1; i < p_Row.CB(path); i++)
+                    for (int i = 1; i < p_Row.Count(path); i++)
                     {
-                        value += "\r\n" + p_Row.JO(path, i);
+                        value += "\r\n" + p_Row.GetAt(path, i);
                     }
                 }
                 else

@@ -259,9 +259,9 @@ namespace RssDataProvider
             {
                 L();
                 IConnectionSettings2 settings = O.vp();
-                settings.CU(true);
-                settings.CK(all.P());
-                settings.Cp(all.x());
+                settings.SetVectorItems(true);
+                settings.SetColumnNames(all.P());
+                settings.SetColumnValues(all.x());
                 if (rowMode != 2 || JsonText.IsNullOrEmpty(countPrefix) || countOrdinal >= 0 && !JsonText.IsNullOrEmpty(settings.CC(countOrdinal)))
                 {
                     if (alt == null)

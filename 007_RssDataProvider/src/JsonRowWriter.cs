@@ -478,9 +478,9 @@ namespace RssDataProvider
             while (rowOutput.V())
             {
                 IConnectionSettings2 settings = jsonWriter.vp();
-                settings.CU(true);
-                settings.CK(rowOutput.P());
-                settings.Cp(rowOutput.x());
+                settings.SetVectorItems(true);
+                settings.SetColumnNames(rowOutput.P());
+                settings.SetColumnValues(rowOutput.x());
                 if (rowHandler == null)
                 {
                     jsonWriter.vt();
@@ -507,8 +507,8 @@ namespace RssDataProvider
             while (rowTarget.V())
             {
                 IConnectionSettings2 settings = jsonWriter.vp();
-                settings.CU(true);
-                settings.CK(rowTarget.P());
+                settings.SetVectorItems(true);
+                settings.SetColumnNames(rowTarget.P());
                 if ((indexState == FirstIndex))
                 {
                     ClaimCollection columns = new ClaimCollection();
@@ -533,10 +533,10 @@ namespace RssDataProvider
                             }
                         }
                     }
-                    settings.Cp(columns);
+                    settings.SetColumnValues(columns);
                     rowTarget.k(columns);
                 }
-                settings.Cp(rowTarget.x());
+                settings.SetColumnValues(rowTarget.x());
                 if (rowHandler == null)
                 {
                     jsonWriter.vt();

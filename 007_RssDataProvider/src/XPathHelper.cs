@@ -960,10 +960,10 @@ namespace RssDataProvider
 
         public void Execute(ConfigSource a)
         {
-            ConfigReader d = a.vg();
+            ConfigReader d = a.CopySettings();
             // The settings are loaded before the connection is merged, so explicit inputs win over
             // connection values.
-            d.CF(a.GetSettings());
+            d.CopyFrom(a.GetSettings());
             OAuthSettingsCopier.CopyConnectionOptions(a, d);
             if (StringUtil2.IsNullOrEmpty(d.Get("granttype")))
             {

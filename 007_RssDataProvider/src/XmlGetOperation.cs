@@ -111,7 +111,7 @@ namespace RssDataProvider
 
 			global::ItemList<string> repeatelements = new global::ItemList<string>();
 
-			for (int i = 0; i < p.GetSettings().CB("repeatelement"); i++)
+			for (int i = 0; i < p.GetSettings().Count("repeatelement"); i++)
 			{
 				repeatelements.Add(p.GetAt("repeatelement", i));
 			}
@@ -121,7 +121,7 @@ namespace RssDataProvider
 
 			global::ItemList<string> subrepeatelements = new global::ItemList<string>();
 
-			for (int i = 0; i < p.GetSettings().CB("subrepeatelement"); i++)
+			for (int i = 0; i < p.GetSettings().Count("subrepeatelement"); i++)
 			{
 				subrepeatelements.Add(p.GetAt("subrepeatelement", i));
 			}
@@ -181,13 +181,13 @@ namespace RssDataProvider
 
 					if (ColumnNames == null)
 					{
-						ColumnNames = new string[record.CW().Count];
-						DictionaryCursor names = StringUtil2.GetCursor(record.CW());
+						ColumnNames = new string[record.GetColumnMap().Count];
+						DictionaryCursor names = StringUtil2.GetCursor(record.GetColumnMap());
 
 						while (names.MoveNext())
 						{
 							string columnName = (string) names.GetCurrent();
-							int indexno = (int) record.CW().Get(columnName);
+							int indexno = (int) record.GetColumnMap().Get(columnName);
 
 							ColumnNames[indexno] = columnName;
 						}
@@ -196,7 +196,7 @@ namespace RssDataProvider
 
 					while (i < ColumnNames.Length)
 					{
-						if (record.CB(i) > 1)
+						if (record.Count(i) > 1)
 						{
 							if (!DelimitedColumns.ContainsKey(ColumnNames[i]))
 							{
@@ -205,7 +205,7 @@ namespace RssDataProvider
 							TypeMapper.SetDeclaredType(ColumnNames[i], "string");
 						}
 
-						TypeMapper.Infer(ColumnNames[i], record.JO(i, 0));
+						TypeMapper.Infer(ColumnNames[i], record.GetAt(i, 0));
 						i++;
 					}
 				}

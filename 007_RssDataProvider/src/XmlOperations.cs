@@ -211,7 +211,7 @@ Handler.Rb(StringUtil2.ToBoolean(source.Get("pushrowifmissingsubrepeat"),true));
 ColumnMap elementMap=new ColumnMap();
 if(source.Count("elementmappath")!=source.Count("elementmapname"))
 throw new CacheException("XMLGetOps","You must specify an elementmappath for each elementmapname, and vice versa.");
-for(i=0;i<source.GetSettings().CB("elementmappath");i++)
+for(i=0;i<source.GetSettings().Count("elementmappath");i++)
 elementMap.Put(source.GetAt("elementmappath",i),source.GetAt("elementmapname",i));
 ColumnMap arrayMap=new ColumnMap();
 if(source.Count("elementarraymappath")!=source.Count("elementarraymapname"))
@@ -248,11 +248,11 @@ elementMap.Put(source.Get("resultsuccesscode"),"resultsuccesscode");
 if(!StringUtil2.IsNullOrEmpty(source.Get("")))
 elementMap.Put(source.Get(""),"errormsgxpath");
 ItemList<string> repeatElements=new ItemList<string>();
-for(i=0;i<source.GetSettings().CB("repeatelement");i++)
+for(i=0;i<source.GetSettings().Count("repeatelement");i++)
 repeatElements.Add(source.GetAt("repeatelement",i));
 Handler.c(StringUtil2.ToBoolean(source.Get("indexparentnodes"),true));
 ItemList<string> subRepeatElements=new ItemList<string>();
-for(i=0;i<source.GetSettings().CB("subrepeatelement");i++)
+for(i=0;i<source.GetSettings().Count("subrepeatelement");i++)
 subRepeatElements.Add(source.GetAt("subrepeatelement",i));
 Handler.s(subRepeatElements);
 
@@ -287,9 +287,9 @@ bool useVector=StringUtil2.ToBoolean(Request.Get("usevectoritems"),false);
 if(PushRowsNext)
 item.Push("rows@next",StringUtil2.FromInt(RowCount));
 ConfigReader row=Request.GetOutput();
-row.CU(useVector);
+row.SetVectorItems(useVector);
 row.Remove("*");
-row.CF(item);
+row.CopyFrom(item);
 if(base.HttpConnection!=null && PushResponseHeaders)
 {
 for(int i=0;i<Request.Count("pushresponseheader");i++)
@@ -306,32 +306,32 @@ bool found=false;
 int index=-1;
 if(useVector)
 {
-index=row.Cg(name);
+index=row.IndexOf(name);
 if(index>=0)
 found=true;
 }
-else if(row.CB(name)>0)
+else if(row.Count(name)>0)
 found=true;
 if(!found)
 continue;
 string aggregateName=Request.GetAt("aggregatename",i).ToLower();
 TextBuilder builder=new TextBuilder();
-int valueCount=useVector?row.CB(index):row.CB(name);
+int valueCount=useVector?row.Count(index):row.Count(name);
 for(int j=0;j<valueCount;j++)
 {
 if(builder.Length()>0)
 builder.Append("\r\n");
 if(useVector)
-builder.Append(row.JO(index,j));
+builder.Append(row.GetAt(index,j));
 else
-builder.Append(row.JO(name,j));
+builder.Append(row.GetAt(name,j));
 string key=aggregateName+"["+j+"]";
 if(SplitAggregates.ContainsKey(key))
 {
 if(useVector)
-row.Push(SplitAggregates.Get(key),row.JO(index,j));
+row.Push(SplitAggregates.Get(key),row.GetAt(index,j));
 else
-row.Push(SplitAggregates.Get(key),row.JO(name,j));
+row.Push(SplitAggregates.Get(key),row.GetAt(name,j));
 }
 }
 if(SplitAggregates.ContainsKey(aggregateName))

@@ -612,9 +612,9 @@ namespace RssDataProvider
 			{
 				this.RegisterPageProvider();
 				IConnectionSettings2 msg = sink.GetOutput();
-				msg.CU(true);
-				msg.CK(xml.P());
-				msg.Cp(xml.x());
+				msg.SetVectorItems(true);
+				msg.SetColumnNames(xml.P());
+				msg.SetColumnValues(xml.x());
 				if (background == null)
 				{
 					sink.PushRow();

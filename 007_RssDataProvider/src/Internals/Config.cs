@@ -17,14 +17,14 @@ namespace RssDataProvider
 
         public ConfigReader() { }
 
-        public ConfigReader(ConfigReader other) { CF(other); }
+        public ConfigReader(ConfigReader other) { CopyFrom(other); }
 
         private string[] pendingNames = new string[0];
 
-        /// <summary>The names the values that Cp gives go under, in order.</summary>
-        public void CK(string[] columnNames) => pendingNames = columnNames ?? new string[0];
+        /// <summary>The names the values that SetColumnValues gives go under, in order.</summary>
+        public void SetColumnNames(string[] columnNames) => pendingNames = columnNames ?? new string[0];
 
-        public void Cp(string[] columnValues)
+        public void SetColumnValues(string[] columnValues)
         {
             for (int i = 0; i < pendingNames.Length && i < columnValues.Length; i++) Push(pendingNames[i], columnValues[i]);
         }
@@ -38,21 +38,21 @@ namespace RssDataProvider
         public string GetConnectionProperty(string name) => Get(name);
 
         /// <summary>The value at an index of a name, or null.</summary>
-        public string JO(string name, int i)
+        public string GetAt(string name, int i)
         {
             List<string> v;
             return name != null && values.TryGetValue(Norm(name), out v) && i < v.Count ? v[i] : null;
         }
         /// <summary>The value at an index of the column at a position.</summary>
-        public string JO(int column, int i) => column >= 0 && column < names.Count ? JO(names[column], i) : null;
+        public string GetAt(int column, int i) => column >= 0 && column < names.Count ? GetAt(names[column], i) : null;
 
         /// <summary>How many values a name holds.</summary>
-        public int CB(string name)
+        public int Count(string name)
         {
             List<string> v;
             return name != null && values.TryGetValue(Norm(name), out v) ? v.Count : 0;
         }
-        public int CB(int column) => column >= 0 && column < names.Count ? CB(names[column]) : 0;
+        public int Count(int column) => column >= 0 && column < names.Count ? Count(names[column]) : 0;
 
         /// <summary>Replaces the values of a name with one value.</summary>
         public void Push(string name, string value)
@@ -86,7 +86,7 @@ namespace RssDataProvider
         /// <summary>Sets the value at an index of a name, filling the gap with empty values.</summary>
         public void SetAt(string name, string value, int i)
         {
-            if (CB(name) == 0) Add(name, null);
+            if (Count(name) == 0) Add(name, null);
             List<string> v = values[Norm(name)];
             while (v.Count <= i) v.Add("");
             v[i] = value;
@@ -109,7 +109,7 @@ namespace RssDataProvider
         }
 
         /// <summary>Copies every name and value of another row into this one.</summary>
-        public void CF(ConfigReader other)
+        public void CopyFrom(ConfigReader other)
         {
             if (other == null) return;
             foreach (string n in other.names)
@@ -120,13 +120,13 @@ namespace RssDataProvider
         }
 
         /// <summary>The position of a name, or -1.</summary>
-        public int Cg(string name)
+        public int IndexOf(string name)
         {
             return names.FindIndex(n => string.Equals(n, Norm(name), StringComparison.OrdinalIgnoreCase));
         }
 
         /// <summary>The map from each name to its position.</summary>
-        public global::ColumnMap CW()
+        public global::ColumnMap GetColumnMap()
         {
             global::ColumnMap map = new global::ColumnMap();
             for (int i = 0; i < names.Count; i++) map.Put(names[i], i);
@@ -134,7 +134,7 @@ namespace RssDataProvider
         }
 
         /// <summary>Marks the row as read by position (vector items).</summary>
-        public void CU(bool value) { vector = value; }
+        public void SetVectorItems(bool value) { vector = value; }
 
         public string[] GetNames() => names.ToArray();
 
@@ -151,9 +151,9 @@ namespace RssDataProvider
     {
         string Get(string name);
         void Add(string name, string value);
-        void CU(bool vector);
-        void CK(string[] names);
-        void Cp(string[] values);
+        void SetVectorItems(bool vector);
+        void SetColumnNames(string[] names);
+        void SetColumnValues(string[] values);
     }
 
     /// <summary>
@@ -187,11 +187,11 @@ namespace RssDataProvider
 
         public string Get(string name) => input.Get(name);
         public string vI(string name) => Get(name);
-        public string GetAt(string name, int i) => input.JO(name, i);
-        public int Count(string name) => input.CB(name);
+        public string GetAt(string name, int i) => input.GetAt(name, i);
+        public int Count(string name) => input.Count(name);
         public ConfigReader GetSettings() => input;
         /// <summary>A copy of the inputs, to change without touching them.</summary>
-        public ConfigReader vg() => new ConfigReader(input);
+        public ConfigReader CopySettings() => new ConfigReader(input);
         public ConfigReader GetOutput() => output;
 
         /// <summary>Adds a value to the output row.</summary>
@@ -247,7 +247,7 @@ namespace RssDataProvider
                     {
                         string name = m.Groups["name"].Value;
                         System.Text.RegularExpressions.Match d = defaultAttribute.Match(m.Groups["rest"].Value);
-                        if (d.Success && name.IndexOf('*') < 0 && declared.CB(name) == 0) declared.Push(name, d.Groups["value"].Value);
+                        if (d.Success && name.IndexOf('*') < 0 && declared.Count(name) == 0) declared.Push(name, d.Groups["value"].Value);
                     }
                     defaults[operation.GetType()] = declared;
                 }
@@ -255,7 +255,7 @@ namespace RssDataProvider
             ConfigReader result = new ConfigReader(inputs ?? new ConfigReader());
             foreach (string name in declared.GetNames())
             {
-                if (result.CB(name) == 0) result.Push(name, declared.Get(name));
+                if (result.Count(name) == 0) result.Push(name, declared.Get(name));
             }
             return result;
         }

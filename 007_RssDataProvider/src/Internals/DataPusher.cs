@@ -157,7 +157,7 @@ namespace RssDataProvider
                             if (g is XmlElement) Walk((XmlElement)g, path + "/" + e.Name, row, path, subRow);
                         }
                         ConfigReader full = new ConfigReader(row);
-                        full.CF(subRow);
+                        full.CopyFrom(subRow);
                         Emit(full);
                     }
                     else
@@ -239,7 +239,7 @@ namespace RssDataProvider
         {
             foreach (KeyValuePair<string, StringList<string>> f in found)
             {
-                if (row.CB(f.Key) == 0)
+                if (row.Count(f.Key) == 0)
                 {
                     if (arrayMap.ContainsKey(PathOf(arrayMap, f.Key))) foreach (string v in f.Value) row.Add(f.Key, v);
                     else row.Add(f.Key, f.Value[0]);
@@ -265,7 +265,7 @@ namespace RssDataProvider
             {
                 List<string> names = new List<string>();
                 foreach (ConfigReader r in rows) foreach (string n in r.GetNames()) if (!names.Contains(n)) names.Add(n);
-                foreach (ConfigReader r in rows) foreach (string n in names) if (r.CB(n) == 0) r.Add(n, "");
+                foreach (ConfigReader r in rows) foreach (string n in names) if (r.Count(n) == 0) r.Add(n, "");
             }
             if (receiver != null) receiver.PushRows(rows);
         }

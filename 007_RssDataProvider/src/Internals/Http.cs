@@ -141,9 +141,9 @@ namespace RssDataProvider
         {
             this.settings = settings ?? new ConfigReader();
             // header:name#/header:value# pairs are sent as they are.
-            for (int i = 0; i < this.settings.CB("header:name"); i++)
+            for (int i = 0; i < this.settings.Count("header:name"); i++)
             {
-                AddHeader(this.settings.JO("header:name", i), this.settings.JO("header:value", i));
+                AddHeader(this.settings.GetAt("header:name", i), this.settings.GetAt("header:value", i));
             }
         }
 
