@@ -124,16 +124,16 @@ namespace SshTransport {
         private readonly SocketEngine engine;
         public TcpChannel(String host, int port) {
             engine = new SocketEngine(this);
-            engine.A("MaxLineLength=" + 4096);
+            engine.Config("MaxLineLength=" + 4096);
             if (host != null && host.IndexOf(":") > -1) {
-                engine.A("UseIPv6=true");
+                engine.Config("UseIPv6=true");
             } else {
-                engine.A("UseIPv6=false");
+                engine.Config("UseIPv6=false");
             }
-            engine.g(false);
-            engine.n(host);
-            engine.O(port);
-            engine.w("NONE");
+            engine.SetEnabled(false);
+            engine.SetHost(host);
+            engine.SetPort(port);
+            engine.SetSslStartMode("NONE");
             bufferSize = 40960;
             bufferOffset = 0;
             logPrefix = "ClientPort";
@@ -142,33 +142,33 @@ namespace SshTransport {
             listener = dataReceiver;
         }
         public String Config(String property) {
-            return engine.A(property);
+            return engine.Config(property);
         }
         public void SetEnabled(bool value) {
-	    	engine.g(value);
+	    	engine.SetEnabled(value);
         }
         public void SetTimeoutMs(int timeout) {
-            engine.S(timeout);
+            engine.SetTimeout(timeout);
         }
         public void SetSslClientCert(int storeType, String store, String password, String subject) {
-            engine.p(storeType, store, password, subject);
+            engine.SetClientCert(storeType, store, password, subject);
         }
         public void LoadServerCertificate(String trustedCertsFile) {
             serverCertificate = trustedCertsFile;
             bool args = false;
             if (!SecurityHelpers.IsNullOrEmpty(trustedCertsFile)) {
                 try {
-                    engine.L(trustedCertsFile);
+                    engine.LoadServerCertFile(trustedCertsFile);
                     args = true;
                 } catch(Exception e) { if (logger != null) logger.Log(LogLevel.Detailed, "SSLServerCert File", SecurityHelpers.GetMessage(e)); }
             }
             if (args == false) {
                 try {
-                    engine.h(9, SecurityHelpers.S(trustedCertsFile, false), "", "*");
+                    engine.SetServerCert(9, SecurityHelpers.S(trustedCertsFile, false), "", "*");
                 }                catch(Exception e) { if (logger != null) logger.Log(LogLevel.Detailed, "SSLServerCert Encoded", SecurityHelpers.GetMessage(e)); }
             }
             try {
-                engine.A("SSLServerCACerts=" + SecurityHelpers.S(trustedCertsFile, false));
+                engine.Config("SSLServerCACerts=" + SecurityHelpers.S(trustedCertsFile, false));
             } catch(Exception e) { if (logger != null) logger.Log(LogLevel.Detailed, "SSLServerCACert", SecurityHelpers.GetMessage(e)); }
         }
         public void SetLogger(ILogger log) {
@@ -194,68 +194,68 @@ namespace SshTransport {
                 logger.Log(LogLevel.Verbose, logPrefix, "Send Data Length: " + data.Length);
                 logger.Log(LogLevel.Verbose, logPrefix, data);
             }
-            engine.m(data);
+            engine.Send(data);
             if (logger != null) {
                 logger.Log(LogLevel.Verbose, logPrefix, "Send End.");
             }
         }
         public void SetSslStartMode(String mode) {
-  	    	engine.w(mode);
+  	    	engine.SetSslStartMode(mode);
         }
         public void SetFirewallHost(String firewallHost) {
-        	engine.j(firewallHost);
+        	engine.SetFirewallHost(firewallHost);
         }
         public void SetFirewallPort(int firewallPort) {
-		    engine.i(firewallPort);
+		    engine.SetFirewallPort(firewallPort);
         }
         public void SetFirewallUser(String firewallUser) {
-        	engine.U(firewallUser);
+        	engine.SetFirewallUser(firewallUser);
         }
         public void SetFirewallPassword(String firewallPassword) {
-            engine.c(firewallPassword);
+            engine.SetFirewallPassword(firewallPassword);
         }
         public void SetFirewallType(int firewallType) {
-    	    engine.H(firewallType);
+    	    engine.SetFirewallType(firewallType);
         }
         public bool IsConnected() {
-		    return engine.w();
+		    return engine.IsConnected();
         }
         public void SetConnected(bool connect) {
-    	    engine.P(connect);
+    	    engine.SetConnected(connect);
         }
         public void Flush() {
-        	engine.M();
+        	engine.Flush();
         }
         public int GetTimeout() {
-      	    return engine.a();
+      	    return engine.GetTimeout();
         }
         public void Poll() {
-            engine.p();
+            engine.Poll();
         }
         public void NotifyWaiters() {
             System.Threading.Monitor.PulseAll(engine);
         }
         public void SetTarget(String host) {
-            engine.n(host);
+            engine.SetHost(host);
         }
         public void SetPort(int port) {
-	        engine.O(port);
+	        engine.SetPort(port);
         }
         public void StartSsl() {
-	        engine.x();
+	        engine.StartSsl();
         }
         public void Initialize() {}
         public int GetSentLength() {
-            return engine.B();
+            return engine.GetSentLength();
         }
         public void Release() {
             engine.Dispose();
         }
         public String GetValue() {
-            return engine.H();
+            return engine.GetHost();
         }
         public void WriteBytes(byte[] bytes, int pos, int length) {
-	        engine.k(bytes, pos, length);
+	        engine.Send(bytes, pos, length);
         }
         public void OnConnected(int statusCode, String description) {
 			if (logger != null) {
@@ -287,7 +287,7 @@ namespace SshTransport {
         public void OnDataIn(byte[] data, bool end) {
 		  	int length = data == null ? 0 : data.Length;
 		  	if (dataSink != null) {
-				 length = this.engine.I();
+				 length = this.engine.GetReceivedLength();
 			}
 	  		if (logger != null) {
 	    		logger.Log(LogLevel.Verbose, logPrefix, "DataIn, Length: " + length);
@@ -304,7 +304,7 @@ namespace SshTransport {
 			}
 		  	else if (dataSink != null) {
 				try {
-					dataSink.TrySendData(data, 0, this.engine.I());
+					dataSink.TrySendData(data, 0, this.engine.GetReceivedLength());
 				} catch (Exception e) {
 	            	if (logger != null) {
 	              		logger.Log(LogLevel.Error, logPrefix, "Error: FireDataIn " + ErrorMessageTranslator.GetExceptionMessage(e));

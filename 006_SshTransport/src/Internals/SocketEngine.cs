@@ -65,12 +65,12 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// The TCP client under TcpChannel: connects to the remote host and port (P(true)), directly
+	/// The TCP client under TcpChannel: connects to the remote host and port (SetConnected(true)), directly
 	/// or through a firewall (type 1 HTTP tunnel, 2 SOCKS4, 3 SOCKS5), sends
-	/// (m, k), hands every block it receives to the listener's OnDataIn from a reader thread, and
-	/// switches the open connection to TLS when the SSL start mode is EXPLICIT (x), using the
-	/// framework's SslStream. Settings: n host, O port, w mode, S timeout (seconds), A "name=value"
-	/// options, L/h/p the server and client certificates, j/i/U/c/H the firewall settings.
+	/// (Send), hands every block it receives to the listener's OnDataIn from a reader thread, and
+	/// switches the open connection to TLS when the SSL start mode is EXPLICIT (StartSsl), using the
+	/// framework's SslStream. Settings: host, port, SSL start mode, timeout (seconds), Config "name=value"
+	/// options, the server and client certificates, the firewall settings.
 	/// </summary>
 	internal sealed class SocketEngine : IDisposable
 	{
@@ -104,7 +104,7 @@ namespace SshTransport
 		}
 
 		/// <summary>Sets "name=value" options; a bare name reads the option back.</summary>
-		public string A(string option)
+		public string Config(string option)
 		{
 			int eq = option.IndexOf('=');
 			string name = eq < 0 ? option : option.Substring(0, eq);
@@ -122,59 +122,59 @@ namespace SshTransport
 			return value ?? "";
 		}
 
-		public void g(bool value) { enabled = value; }
-		public void n(string value) { host = value; }
-		public void O(int value) { port = value; }
-		public void w(string mode) { sslStartMode = mode ?? "NONE"; }
-		public void S(int seconds) { timeout = seconds; }
-		public int a() { return timeout; }
+		public void SetEnabled(bool value) { enabled = value; }
+		public void SetHost(string value) { host = value; }
+		public void SetPort(int value) { port = value; }
+		public void SetSslStartMode(string mode) { sslStartMode = mode ?? "NONE"; }
+		public void SetTimeout(int seconds) { timeout = seconds; }
+		public int GetTimeout() { return timeout; }
 
 		/// <summary>Server certificate from a file.</summary>
-		public void L(string file)
+		public void LoadServerCertFile(string file)
 		{
 			if (!File.Exists(file)) throw new FileNotFoundException(file);
 			trustedCertFile = file;
 		}
 
 		/// <summary>Server certificate from its encoded form.</summary>
-		public void h(int storeType, string encoded, string password, string subject)
+		public void SetServerCert(int storeType, string encoded, string password, string subject)
 		{
 			trustedCertEncoded = encoded;
 		}
 
 		/// <summary>Client certificate: store type, store (file), password, subject.</summary>
-		public void p(int storeType, string store, string password, string subject)
+		public void SetClientCert(int storeType, string store, string password, string subject)
 		{
 			clientCertificate = File.Exists(store) ? new X509Certificate2(store, password) : null;
 		}
 
 		/// <summary>Lets pending events run; received data is already handed on by the reader thread.</summary>
-		public void p() { Thread.Sleep(0); }
+		public void Poll() { Thread.Sleep(0); }
 
-		public void j(string value) { firewallHost = value; }
-		public void i(int value) { firewallPort = value; }
-		public void U(string value) { firewallUser = value; }
-		public void c(string value) { firewallPassword = value; }
-		public void H(int value) { firewallType = value; }
-		public string H() { return host; }
+		public void SetFirewallHost(string value) { firewallHost = value; }
+		public void SetFirewallPort(int value) { firewallPort = value; }
+		public void SetFirewallUser(string value) { firewallUser = value; }
+		public void SetFirewallPassword(string value) { firewallPassword = value; }
+		public void SetFirewallType(int value) { firewallType = value; }
+		public string GetHost() { return host; }
 
-		public bool w() { return connected; }
-		public int B() { return lastSent; }
-		public int I() { return lastReceived; }
+		public bool IsConnected() { return connected; }
+		public int GetSentLength() { return lastSent; }
+		public int GetReceivedLength() { return lastReceived; }
 
 		/// <summary>Connects (true) or disconnects (false).</summary>
-		public void P(bool connect)
+		public void SetConnected(bool connect)
 		{
 			if (connect && !connected) Open();
 			else if (!connect && connected) Close(0, "Disconnected");
 		}
 
 		/// <summary>Drops what the reader holds; no stale bytes are queued here.</summary>
-		public void M() { }
+		public void Flush() { }
 
-		public void m(byte[] data) { k(data, 0, data.Length); }
+		public void Send(byte[] data) { Send(data, 0, data.Length); }
 
-		public void k(byte[] data, int offset, int length)
+		public void Send(byte[] data, int offset, int length)
 		{
 			if (!connected) throw new IOException(LocalizedMessages.FormatMessage("The connection has been closed.", new object[0]));
 			stream.Write(data, offset, length);
@@ -333,7 +333,7 @@ namespace SshTransport
 		}
 
 		/// <summary>Starts TLS on the open connection (SSL start mode EXPLICIT).</summary>
-		public void x()
+		public void StartSsl()
 		{
 			if (!connected) return;
 			if (!"EXPLICIT".Equals(sslStartMode, StringComparison.OrdinalIgnoreCase))

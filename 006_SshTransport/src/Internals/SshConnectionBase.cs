@@ -140,7 +140,7 @@ namespace SshTransport
 
 		// connection
 
-		public bool to() { return engine != null && engine.w(); }
+		public bool to() { return engine != null && engine.IsConnected(); }
 
 		/// <summary>Connects (true) or disconnects (false).</summary>
 		public void n(bool connect, bool wait)
@@ -149,7 +149,7 @@ namespace SshTransport
 			{
 				StopTimer();
 				SocketEngine open = engine;
-				if (open != null && open.w()) open.P(false);
+				if (open != null && open.IsConnected()) open.SetConnected(false);
 				return;
 			}
 			lock (dnx)
@@ -158,20 +158,20 @@ namespace SshTransport
 				closeError = null;
 				lastReceived = ByteUtil.G();
 				engine = new SocketEngine(new Listener(this));
-				engine.n(remoteHost);
-				engine.O(remotePort);
-				engine.S(timeout);
+				engine.SetHost(remoteHost);
+				engine.SetPort(remotePort);
+				engine.SetTimeout(timeout);
 				if (firewallType != 0 && !string.IsNullOrEmpty(firewallHost))
 				{
-					engine.j(firewallHost);
-					engine.i(firewallPort);
-					engine.U(firewallUser);
-					engine.c(firewallPassword);
-					engine.H(firewallType);
+					engine.SetFirewallHost(firewallHost);
+					engine.SetFirewallPort(firewallPort);
+					engine.SetFirewallUser(firewallUser);
+					engine.SetFirewallPassword(firewallPassword);
+					engine.SetFirewallType(firewallType);
 				}
 				try
 				{
-					engine.P(true);
+					engine.SetConnected(true);
 				}
 				catch (Exception error)
 				{
@@ -243,7 +243,7 @@ namespace SshTransport
 		{
 			try
 			{
-				engine.k(data, offset, count);
+				engine.Send(data, offset, count);
 			}
 			catch (Exception error)
 			{
