@@ -363,10 +363,10 @@ namespace SshTransport {
         public SshChannel() {
             engine = new SshEngine(this);
         }
-        public void SetSshHost(String value) { engine.l(value); }
-        public void SetSshPort(int value) { engine.i(value); }
-        public void SetSshUser(String value) { engine.z(value); }
-        public void SetSshPassword(String value) { engine.K(value); }
+        public void SetSshHost(String value) { engine.SetHost(value); }
+        public void SetSshPort(int value) { engine.SetPort(value); }
+        public void SetSshUser(String value) { engine.SetUser(value); }
+        public void SetSshPassword(String value) { engine.SetPassword(value); }
         public void SetSshFingerprint(String value) { this.allowedFingerprint = value; }
 
         public void Send(byte[] data) {
@@ -375,7 +375,7 @@ namespace SshTransport {
                 this.logger.Log(LogLevel.Verbose, this.logPrefix, "Send Data Length: " + data.Length);
                 this.logger.Log(LogLevel.Verbose, this.logPrefix, data);
             }
-            this.engine.O(this.channel,data);
+            this.engine.Send(this.channel,data);
         }
 
         public void SetSslStartMode(String mode) {
@@ -383,31 +383,31 @@ namespace SshTransport {
         }
 
         public void SetFirewallHost(String firewallHost) {
-        	this.engine.X(firewallHost);
+        	this.engine.SetFirewallHost(firewallHost);
         }
 
         public void SetFirewallPort(int firewallPort) {
-		    this.engine.n(firewallPort);
+		    this.engine.SetFirewallPort(firewallPort);
         }
 
         public void SetFirewallUser(String firewallUser) {
-        	this.engine.E(firewallUser);
+        	this.engine.SetFirewallUser(firewallUser);
         }
 
         public void SetFirewallPassword(String firewallPassword) {
-            this.engine.D(firewallPassword);
+            this.engine.SetFirewallPassword(firewallPassword);
         }
 
         public void SetFirewallType(int firewallType) {
-    	    this.engine.c(firewallType);
+    	    this.engine.SetFirewallType(firewallType);
         }
 
         public bool IsConnected() {
-		    return this.engine.m();
+		    return this.engine.IsConnected();
         }
 
         public void SetConnected(bool connect) {
-    	    this.engine.w(connect);
+    	    this.engine.SetConnected(connect);
         }
 
         public void SetDataHandler(IDataHandler sink) {
@@ -418,18 +418,18 @@ namespace SshTransport {
         }
         public void Flush() {
             if (null != this.channel) {
-                this.engine.Mc(channel);
+                this.engine.CloseChannel(channel);
             }
 
-            this.engine.i();
+            this.engine.DoEvents();
         }
 
         public int GetTimeout() {
-            return this.engine.n();
+            return this.engine.GetTimeout();
         }
 
         public void Poll() {
-            this.engine.K();
+            this.engine.DoEvents();
         }
 
         public void NotifyWaiters() {
@@ -450,7 +450,7 @@ namespace SshTransport {
 
         public void OpenChannel() {
             if (null == this.channel) {
-                this.channel = this.engine.i(this.host, this.port, "127.0.0.1", 0);
+                this.channel = this.engine.OpenChannel(this.host, this.port, "127.0.0.1", 0);
             }
         }
 
@@ -473,11 +473,11 @@ namespace SshTransport {
         }
 
         public void WriteBytes(byte[] bytes, int pos, int length) {
-	        this.engine.E(this.channel,bytes,pos,length);
+	        this.engine.Send(this.channel,bytes,pos,length);
         }
 
         public String Config(String property) {
-            return engine.MX(property);
+            return engine.Config(property);
         }
 
         public void SetEnabled(bool value) {
@@ -485,7 +485,7 @@ namespace SshTransport {
         }
 
         public void SetTimeoutMs(int timeout) {
-            this.engine.Mw(timeout);
+            this.engine.SetTimeout(timeout);
         }
 
         public void SetSslClientCert(int storeType, String store, String password, String subject) {
@@ -493,7 +493,7 @@ namespace SshTransport {
         }
 
         public void SetSshClientCert(int storeType, String store, String password, String subject) {
-            this.engine.P(storeType, store, password, subject);
+            this.engine.SetClientKey(storeType, store, password, subject);
         }
 
         public void LoadServerCertificate(String trustedCertsFile) {

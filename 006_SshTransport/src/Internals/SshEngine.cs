@@ -10,10 +10,10 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// The SSH client under SshChannel, over the SSH session (SshClientSession): holds the SSH host
-	/// (l), port (i), user (z), password (K), client key (P), timeout (Mw) and the firewall of the
-	/// SSH connection (X host, n port, c type, E user, D password); connects (w(true)), opens
-	/// direct-tcpip channels (i(host, port, ...)), sends on them (O, E) and closes them (Mc). It
+	/// The SSH client under SshChannel, over the SSH session (SshClientSession): holds the SSH host,
+	/// port, user, password, client key, timeout and the firewall of the
+	/// SSH connection (host, port, type, user, password); connects (SetConnected(true)), opens
+	/// direct-tcpip channels (OpenChannel), sends on them (Send) and closes them (CloseChannel). It
 	/// takes the session's events and hands them to SshChannel.
 	/// </summary>
 	internal sealed class SshEngine : IDisposable, ISshEventSink, ISshAuthListener
@@ -35,32 +35,32 @@ namespace SshTransport
 			session = new SshClientSession(this, null);
 		}
 
-		public void l(string value) { sshHost = value; }
-		public void i(int value) { sshPort = value; }
-		public void z(string value) { session.SetUserName(value); }
-		public void K(string value) { session.SetPassword(value); }
+		public void SetHost(string value) { sshHost = value; }
+		public void SetPort(int value) { sshPort = value; }
+		public void SetUser(string value) { session.SetUserName(value); }
+		public void SetPassword(string value) { session.SetPassword(value); }
 
 		/// <summary>The client key: store type, store (a file or the key itself), password, subject.</summary>
-		public void P(int storeType, string store, string password, string subject)
+		public void SetClientKey(int storeType, string store, string password, string subject)
 		{
 			session.SetCertificate(new HostKey(storeType, SecurityHelpers.ReadSettingBytes(store), password, subject));
 		}
 
-		public void Mw(int value) { timeout = value; }
-		public int n() { return timeout; }
-		public void n(int value) { firewallPort = value; }
-		public void X(string value) { firewallHost = value; }
-		public void E(string value) { firewallUser = value; }
-		public void D(string value) { firewallPassword = value; }
-		public void c(int value) { firewallType = value; }
+		public void SetTimeout(int value) { timeout = value; }
+		public int GetTimeout() { return timeout; }
+		public void SetFirewallPort(int value) { firewallPort = value; }
+		public void SetFirewallHost(string value) { firewallHost = value; }
+		public void SetFirewallUser(string value) { firewallUser = value; }
+		public void SetFirewallPassword(string value) { firewallPassword = value; }
+		public void SetFirewallType(int value) { firewallType = value; }
 
 		/// <summary>Reads a "Name" or sets a "Name=Value" setting of the session.</summary>
-		public string MX(string option) { return session.ReadOption(new ConnectionOption(option)); }
+		public string Config(string option) { return session.ReadOption(new ConnectionOption(option)); }
 
-		public bool m() { return session.to(); }
+		public bool IsConnected() { return session.to(); }
 
 		/// <summary>Connects (true) or disconnects (false).</summary>
-		public void w(bool connect)
+		public void SetConnected(bool connect)
 		{
 			if (connect)
 			{
@@ -84,23 +84,22 @@ namespace SshTransport
 		}
 
 		/// <summary>Opens a direct-tcpip channel to host:port and gives its id.</summary>
-		public string i(string host, int port, string originHost, int originPort)
+		public string OpenChannel(string host, int port, string originHost, int originPort)
 		{
 			return session.ExecuteAndGetOutput(host, port, originHost, originPort);
 		}
 
-		public void O(string channel, byte[] data) { session.SendChannelMessage(channel, data); }
-		public void E(string channel, byte[] data, int offset, int length) { O(channel, ByteUtil.CopyRange(data, offset, length)); }
+		public void Send(string channel, byte[] data) { session.SendChannelMessage(channel, data); }
+		public void Send(string channel, byte[] data, int offset, int length) { Send(channel, ByteUtil.CopyRange(data, offset, length)); }
 
 		/// <summary>Closes a channel.</summary>
-		public void Mc(string channel)
+		public void CloseChannel(string channel)
 		{
 			if (session.to()) session.CloseChannelById(channel);
 		}
 
 		/// <summary>Lets pending events run; the session's receiving thread hands data on by itself.</summary>
-		public void i() { System.Threading.Thread.Sleep(0); }
-		public void K() { i(); }
+		public void DoEvents() { System.Threading.Thread.Sleep(0); }
 
 		public void Dispose()
 		{
