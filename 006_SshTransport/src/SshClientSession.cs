@@ -1298,19 +1298,19 @@ namespace SshTransport {
 		public override void OnDisconnectEvent(int code,string description) {
 			base.OnDisconnectEvent(code,description);
 			if(eventSink!=(null)) {
-				eventSink.uk(code,description);
+				eventSink.OnDisconnected(code,description);
 			}
 		}
 		public override void OnDebugMessage(
 			string message,int level,string data,string extra) {
 			if(eventSink!=(null)) {
-				eventSink.vg(message,level,data);
+				eventSink.OnDebugMessage(message,level,data);
 			}
 		}
 		public override void OnClosed(int code,string description) {
 			base.OnClosed(code,description);
 			if(eventSink!=(null)) {
-				eventSink.ut(code,description);
+				eventSink.OnClosed(code,description);
 			}
 			ServiceAccepted=false;
 			System.Collections.Hashtable channels=GetChannels();
@@ -1321,73 +1321,73 @@ namespace SshTransport {
 		}
 		public override void OnErrorMessage(int code,string message) {
 			if(eventSink!=(null)) {
-				eventSink.uB(code,message);
+				eventSink.OnError(code,message);
 			}
 		}
 		protected internal override void OnChannelOpened(SshSessionChannel channel) {
 			if(eventSink!=(null)) {
-				eventSink.ag(string.Concat((object)channel.GetLocalId()));
+				eventSink.OnChannelOpened(string.Concat((object)channel.GetLocalId()));
 			}
 		}
 		protected internal override void OnChannelClosed(SshSessionChannel channel) {
 			if(eventSink!=(null)) {
-				eventSink.aW(string.Concat((object)channel.GetLocalId()));
+				eventSink.OnChannelClosed(string.Concat((object)channel.GetLocalId()));
 			}
 		}
 		protected internal override void OnChannelEof(SshSessionChannel channel) {
 			if(eventSink!=(null)) {
-				eventSink.ax(string.Concat((object)channel.GetLocalId()));
+				eventSink.OnChannelEof(string.Concat((object)channel.GetLocalId()));
 			}
 		}
 		protected internal override void OnChannelData(SshSessionChannel channel,SshPacket packet) {
 			if(eventSink!=(null)) {
-				eventSink.ua(channel.GetChannelArgs(),packet.ReadBinaryString());
+				eventSink.OnChannelData(channel.GetChannelArgs(),packet.ReadBinaryString());
 			}
 		}
 		protected internal override void HandleChannelRequest(
 			SshSessionChannel channel,string requestType,SshPacket packet,bool[] handled) {
 			if(eventSink!=(null)) {
-				eventSink.Ys(channel.GetChannelArgs(),requestType,packet.O(),handled);
+				eventSink.OnChannelRequest(channel.GetChannelArgs(),requestType,packet.O(),handled);
 			}
 		}
 		protected internal override void HandleUnknownRequest(
 			SshSessionChannel channel,string requestType,SshPacket packet) {
 			if(eventSink!=(null)) {
-				eventSink.vM(channel.GetChannelArgs(),requestType,packet.O());
+				eventSink.OnUnknownRequest(channel.GetChannelArgs(),requestType,packet.O());
 			}
 		}
 		protected internal override void OnChannelWritable(SshSessionChannel channel) {
 			if(eventSink!=(null)) {
-				eventSink.aM(channel.GetChannelArgs());
+				eventSink.OnChannelWritable(channel.GetChannelArgs());
 			}
 		}
 		protected internal void NotifyAuthMethods(string[] methods) {
 			if(this.authListener!=(null)) {
-				this.authListener.aN(methods);
+				this.authListener.OnAuthMethods(methods);
 			}
 		}
 		protected internal void NotifyHostKeyVerify(
 				byte[] hostKey,string fingerprint,string keyAlgorithm,
 				string certSubject,string certIssuer,string status,bool[] accept) {
 			if(this.authListener!=(null)) {
-				this.authListener.Q(hostKey,fingerprint,keyAlgorithm,certSubject,certIssuer,status,accept);
+				this.authListener.OnHostKeyVerify(hostKey,fingerprint,keyAlgorithm,certSubject,certIssuer,status,accept);
 			}
 		}
 		protected internal override void Log(string message) {
 			if(this.authListener!=(null)) {
-				this.authListener.ae(message);
+				this.authListener.OnLog(message);
 			}
 		}
 		protected internal void PromptUser(string name,string instruction,
 				string prompt,string[] response,bool echo) {
 			if(this.authListener!=(null)) {
-				this.authListener.QR(name,instruction,prompt,response,echo);
+				this.authListener.OnPrompt(name,instruction,prompt,response,echo);
 			}
 		}
 		protected internal override void AllowChannelOpen(
 			string channelType,string originator,byte[] data,bool[] accept) {
 			if(eventSink!=(null)) {
-				eventSink.Yv(channelType,originator,data,accept);
+				eventSink.OnChannelOpenRequest(channelType,originator,data,accept);
 			}
 		}
 	}

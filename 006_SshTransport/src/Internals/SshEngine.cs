@@ -108,24 +108,24 @@ namespace SshTransport
 
 		// session events, handed to the channel adapter
 
-		void ISshEventSink.uk(int code, string description) { if (owner != null) owner.OnDisconnected(code, description); }
-		void ISshEventSink.vg(string message, int level, string data) { if (owner != null) owner.OnStatus(message); }
-		void ISshEventSink.ut(int code, string description) { }
-		void ISshEventSink.uB(int code, string message) { if (owner != null) owner.OnError(code, message); }
-		void ISshEventSink.ag(string channelId) { if (owner != null) owner.OnChannelOpened(channelId); }
-		void ISshEventSink.aW(string channelId) { if (owner != null) owner.OnChannelClosed(channelId); }
-		void ISshEventSink.ax(string channelId) { if (owner != null) owner.OnChannelEof(channelId); }
-		void ISshEventSink.ua(string channelId, byte[] data) { if (owner != null) owner.OnChannelData(channelId, data); }
-		void ISshEventSink.Ys(string channelId, string requestType, byte[] data, bool[] handled) { }
-		void ISshEventSink.vM(string channelId, string requestType, byte[] data) { }
-		void ISshEventSink.aM(string channelId) { }
-		void ISshEventSink.Yv(string channelType, string originator, byte[] data, bool[] accept) { accept[0] = false; }
+		void ISshEventSink.OnDisconnected(int code, string description) { if (owner != null) owner.OnDisconnected(code, description); }
+		void ISshEventSink.OnDebugMessage(string message, int level, string data) { if (owner != null) owner.OnStatus(message); }
+		void ISshEventSink.OnClosed(int code, string description) { }
+		void ISshEventSink.OnError(int code, string message) { if (owner != null) owner.OnError(code, message); }
+		void ISshEventSink.OnChannelOpened(string channelId) { if (owner != null) owner.OnChannelOpened(channelId); }
+		void ISshEventSink.OnChannelClosed(string channelId) { if (owner != null) owner.OnChannelClosed(channelId); }
+		void ISshEventSink.OnChannelEof(string channelId) { if (owner != null) owner.OnChannelEof(channelId); }
+		void ISshEventSink.OnChannelData(string channelId, byte[] data) { if (owner != null) owner.OnChannelData(channelId, data); }
+		void ISshEventSink.OnChannelRequest(string channelId, string requestType, byte[] data, bool[] handled) { }
+		void ISshEventSink.OnUnknownRequest(string channelId, string requestType, byte[] data) { }
+		void ISshEventSink.OnChannelWritable(string channelId) { }
+		void ISshEventSink.OnChannelOpenRequest(string channelType, string originator, byte[] data, bool[] accept) { accept[0] = false; }
 
-		void ISshAuthListener.aN(string[] methods) { if (owner != null) owner.OnAuthMethods(methods); }
-		void ISshAuthListener.ae(string message) { if (owner != null) owner.OnStatus(message); }
-		void ISshAuthListener.QR(string name, string instruction, string prompt, string[] response, bool echo) { }
+		void ISshAuthListener.OnAuthMethods(string[] methods) { if (owner != null) owner.OnAuthMethods(methods); }
+		void ISshAuthListener.OnLog(string message) { if (owner != null) owner.OnStatus(message); }
+		void ISshAuthListener.OnPrompt(string name, string instruction, string prompt, string[] response, bool echo) { }
 
-		void ISshAuthListener.Q(byte[] hostKey, string fingerprint, string keyAlgorithm, string certSubject, string certIssuer, string status, bool[] accept)
+		void ISshAuthListener.OnHostKeyVerify(byte[] hostKey, string fingerprint, string keyAlgorithm, string certSubject, string certIssuer, string status, bool[] accept)
 		{
 			if (owner != null) owner.ValidateHostKey(hostKey, fingerprint, keyAlgorithm, certSubject, certIssuer, status, accept);
 		}

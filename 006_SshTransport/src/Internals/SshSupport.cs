@@ -276,35 +276,35 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// Events of an SSH session: uk disconnected, vg debug text, ut closed, uB error, ag/aW/ax
-	/// channel opened, closed, end of data; ua channel data; Ys/vM channel requests; aM channel
-	/// ready to send; Yv a channel the server opens.
+	/// Events of an SSH session: disconnected, debug text, closed, error, channel opened, closed,
+	/// end of data; channel data; channel requests; channel ready to send; a channel the server
+	/// opens.
 	/// </summary>
 	internal interface ISshEventSink
 	{
-		void uk(int code, string description);
-		void vg(string message, int level, string data);
-		void ut(int code, string description);
-		void uB(int code, string message);
-		void ag(string channelId);
-		void aW(string channelId);
-		void ax(string channelId);
-		void ua(string channelId, byte[] data);
-		void Ys(string channelId, string requestType, byte[] data, bool[] handled);
-		void vM(string channelId, string requestType, byte[] data);
-		void aM(string channelId);
-		void Yv(string channelType, string originator, byte[] data, bool[] accept);
+		void OnDisconnected(int code, string description);
+		void OnDebugMessage(string message, int level, string data);
+		void OnClosed(int code, string description);
+		void OnError(int code, string message);
+		void OnChannelOpened(string channelId);
+		void OnChannelClosed(string channelId);
+		void OnChannelEof(string channelId);
+		void OnChannelData(string channelId, byte[] data);
+		void OnChannelRequest(string channelId, string requestType, byte[] data, bool[] handled);
+		void OnUnknownRequest(string channelId, string requestType, byte[] data);
+		void OnChannelWritable(string channelId);
+		void OnChannelOpenRequest(string channelType, string originator, byte[] data, bool[] accept);
 	}
 
 	/// <summary>
-	/// Sign-in events of an SSH session: aN the methods the server offers, Q the server's host key
-	/// to accept or refuse, ae a status text, QR a keyboard-interactive prompt.
+	/// Sign-in events of an SSH session: the methods the server offers, the server's host key
+	/// to accept or refuse, a status text, a keyboard-interactive prompt.
 	/// </summary>
 	internal interface ISshAuthListener
 	{
-		void aN(string[] methods);
-		void Q(byte[] hostKey, string fingerprint, string keyAlgorithm, string certSubject, string certIssuer, string status, bool[] accept);
-		void ae(string message);
-		void QR(string name, string instruction, string prompt, string[] response, bool echo);
+		void OnAuthMethods(string[] methods);
+		void OnHostKeyVerify(byte[] hostKey, string fingerprint, string keyAlgorithm, string certSubject, string certIssuer, string status, bool[] accept);
+		void OnLog(string message);
+		void OnPrompt(string name, string instruction, string prompt, string[] response, bool echo);
 	}
 }
