@@ -186,7 +186,7 @@ namespace SshTransport {
 		protected internal void GetKexAlgorithms() { }
 		protected internal void OnReconnectAttempt(int code, string message, int attempt, int remaining) { }
 		protected internal void GetHostKeyAlgorithmArray() {
-			if(to()) {
+			if(IsConnected()) {
 				return;
 			}
 			bool[] cancelHolder=new bool[1];
@@ -202,13 +202,13 @@ namespace SshTransport {
 			lock(dnx) {
 				try {
 					SetConnected(true);
-					if(to()) {
+					if(IsConnected()) {
 						this.retryCount=0;
 						GetKexAlgorithms();
 					}
 				}
 				catch(Exception ex) {
-					if(!to()) {
+					if(!IsConnected()) {
 						OnErrorMessage(SshException.GetCode(ex),SshException.GetMessage(ex));
 						OnReconnectAttempt(SshException.GetCode(ex),SshException.GetMessage(ex),
 							this.retryCount+1,remaining);
@@ -243,7 +243,7 @@ namespace SshTransport {
 					if(reconnectEnabled&&this.GetMaxRetryCount()>0&&
 							this.retryCount>=this.GetMaxRetryCount()) {
 						reconnectEnabled=false;
-						if(!to()) {
+						if(!IsConnected()) {
 							OnErrorMessage(1037,
 								"Reconnection attempts stopped. "+
 								"MaxRetryCount reached.");
@@ -265,7 +265,7 @@ namespace SshTransport {
 			if(!reconnecting&&reconnectEnabled&&this.GetAutoReconnect()>0) {
 				if(error!=(null)) {
 					OnErrorMessage(SshException.GetCode(error),SshException.GetMessage(error));
-					tm();
+					ClearHeld();
 				}
 				lock(dnx) {
 					this.GetRemotePort();
@@ -366,7 +366,7 @@ namespace SshTransport {
 				string[] parts=ByteUtil.SplitList(option.K(),",");
 				if(parts.Length==4) {
 					SendWindowChange(GetChannelById(parts[0]),(int)ByteUtil.z(parts[1]),
-						(int)ByteUtil.z(parts[2]),c(parts[3],"true")==0);
+						(int)ByteUtil.z(parts[2]),CompareIgnoreCase(parts[3],"true")==0);
 				}
 			}
 			else if(option.H("SignedSSHCert")) {
@@ -422,7 +422,7 @@ namespace SshTransport {
 			string message;
 			lock(dnx) {
 				if(connect) {
-					if(to()) {
+					if(IsConnected()) {
 						message=
 							"Already connected. If you want to reconnect, "+
 							"close the current connection first.";
@@ -433,7 +433,7 @@ namespace SshTransport {
 						reconnectEnabled=true;
 					}
 					catch(Exception ex) {
-						OE(false);
+						SetSocketConnected(false);
 						if(ex is SshException) {
 							throw new SshException(ex);
 						}
@@ -442,23 +442,23 @@ namespace SshTransport {
 					}
 				}
 				else {
-					if(to()) {
+					if(IsConnected()) {
 						reconnectEnabled=false;
 						Channels.Clear();
-						OE(false);
+						SetSocketConnected(false);
 					}
 				}
 			}
 		}
 		protected internal override void ResetConnectionState() {
-			tm();
+			ClearHeld();
 			serverHostKey=(null);
-			OY(SshConstants.dnr);
-			((SshConnectionBase)this).c(true);
-			((SshConnectionBase)this).n(true,true);
+			SetEndOfLine(SshConstants.dnr);
+			((SshConnectionBase)this).SetLineMode(true);
+			((SshConnectionBase)this).SetSocketConnected(true,true);
 			base.ResetConnectionState();
 			AuthenticateUser("ssh-connection");
-			E();
+			StartIdleTimer();
 		}
 		public void GetEncryptionAlgorithms() {
 			SetConnected(false);
@@ -469,7 +469,7 @@ namespace SshTransport {
 			return channelId;
 		}
 		protected internal override void OnInitialize() {
-			OD(22);
+			SetRemotePort(22);
 		}
 		protected internal override string NegotiateAlgorithm(string[] local,string[] remote) {
 			string result=SshTransportBase.FindCommonAlgorithm(local,remote);
@@ -892,8 +892,8 @@ namespace SshTransport {
 							hasPassword=GetHostKeyAlgorithms()!=(null)&&GetHostKeyAlgorithms().Length>0;
 							if(isKerberos&&(realm==null||
 										realm.Length==0)&&
-										(z()==null||
-										z().Length==0||
+										(GetRemoteHost()==null||
+										GetRemoteHost().Length==0||
 										hasPassword)) {
 								Log(
 									"Looking up default Kerberos Realm.");
@@ -910,7 +910,7 @@ namespace SshTransport {
 									(isKerberos?"@"+realm:"")
 								,null,GetHostKeyAlgorithms());
 							}
-							servicePrincipal=z();
+							servicePrincipal=GetRemoteHost();
 							if(isKerberos&&(servicePrincipal==null||
 										servicePrincipal.Length==0)) {
 								servicePrincipal="host/"+

@@ -123,7 +123,7 @@ internal sealed class SshSessionChannel : ChannelBase {
     if (this.transport == null) return;
     // Picks the send path from the transport's T() value: windowed sending when it is 0 or less,
     // chunked sending otherwise.
-    if (this.transport.T() <= 0) {
+    if (this.transport.GetTimeout() <= 0) {
       this.transport.SendChannelWindowed(this, buffer, index, count);
     } else {
       this.transport.SendChannelDataChunked(this, buffer, index, count);
@@ -155,7 +155,7 @@ internal sealed class SshSessionChannel : ChannelBase {
       this.closeSent = true;
       SshPacket buffer = SshTransportBase.CreatePacket(97);
       buffer.WriteUInt32(this.remoteId);
-      if (c.to())
+      if (c.IsConnected())
         c.SendPacket(buffer);
     }
   }
@@ -166,7 +166,7 @@ internal sealed class SshSessionChannel : ChannelBase {
     if (!this.eofSent && this.transport != null) {
       SshPacket buffer = SshTransportBase.CreatePacket(96);
       buffer.WriteUInt32(this.remoteId);
-      if (this.transport.to()) {
+      if (this.transport.IsConnected()) {
         this.transport.SendPacket(buffer);
       }
     }

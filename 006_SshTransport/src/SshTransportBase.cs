@@ -309,11 +309,11 @@ namespace SshTransport
 
 			sendEofBeforeClose = true;
 			ignoreInvalidPackets = false;
-			this.X(false);
-			this.OW(65536);
-			this.OU(false);
-			OG(true);
-			Is(60);
+			this.SetLinger(false);
+			this.SetInBufferSize(65536);
+			this.SetAcceptData(false);
+			SetTcpKeepAlive(true);
+			SetTimeout(60);
 			keepAliveDeadline = 0;
 			keepAliveInterval = 0;
 			keepAliveCountMax = 5;
@@ -344,7 +344,7 @@ namespace SshTransport
 
 		public string GetConnectionString()
 		{
-			string retVal = this.tQ();
+			string retVal = this.GetRemoteHost();
 			return retVal;
 		}
 
@@ -449,12 +449,12 @@ namespace SshTransport
 
 		public void SetCompressionAlgorithmsText(String value)
 		{
-			this.Om(value);
+			this.ApplySetting(value);
 		}
 
 		public void SetOutputWindow(int value)
 		{
-			OD(value);
+			SetRemotePort(value);
 		}
 
 		/// <summary>
@@ -565,7 +565,7 @@ namespace SshTransport
 		internal override void OnIdleTimeout(int timeout)
 		{
 			base.OnIdleTimeout(timeout);
-			if (IsKeysEstablished() && to())
+			if (IsKeysEstablished() && IsConnected())
 			{
 				Object monitor;
 				// keep-alive
@@ -610,7 +610,7 @@ namespace SshTransport
 						catch (SshException error)
 						{
 							// report the failed close attempt
-							base.b(error);
+							base.ReportError(error);
 						}
 					}
 				}
@@ -637,7 +637,7 @@ namespace SshTransport
 				// if too many keep alives have been sent, close the SSH connection
 				if (GetKeepAliveCountMax() > 0 && keepAliveCount > GetKeepAliveCountMax())
 				{
-					base.n(false, false);
+					base.SetSocketConnected(false, false);
 				}
 				else
 				{
@@ -650,7 +650,7 @@ namespace SshTransport
 			}
 			catch (Exception error)
 			{
-				Jx(SshException.GetCode(error), SshException.GetMessage(error));
+				ReportError(SshException.GetCode(error), SshException.GetMessage(error));
 			}
 			finally
 			{
@@ -831,7 +831,7 @@ namespace SshTransport
 			}
 			else if (option.H("SSHHostIP") && option.H())
 			{
-				return tr();
+				return GetRemoteAddress();
 			}
 			else if (option.H("SendEOFBeforeCloseChannel"))
 			{
@@ -918,7 +918,7 @@ namespace SshTransport
 		public void SendChannelMessage(String channelId, byte[] data)
 		{
 			SshSessionChannel channel = GetChannelById(channelId);
-			bool blocking = T() <= 0;
+			bool blocking = GetTimeout() <= 0;
 			if (!blocking)
 			{
 				SendChannelData(channel, data);
@@ -1013,7 +1013,7 @@ namespace SshTransport
 			{
 				while (sending)
 				{
-					this.Ln();
+					this.WaitForData();
 				}
 				if (!duringKeyExchange)
 				{
@@ -1023,7 +1023,7 @@ namespace SshTransport
 						{
 							throw new SshException(1133, "would block, reason: key reExchange");
 						}
-						this.Ln();
+						this.WaitForData();
 					}
 				}
 				sending = true;
@@ -1126,7 +1126,7 @@ namespace SshTransport
 				message = "Error encrypting packet: " + SshException.GetMessage(error);
 				try
 				{
-					base.n(false, false);
+					base.SetSocketConnected(false, false);
 				}
 				finally
 				{
@@ -1155,7 +1155,7 @@ namespace SshTransport
 					}
 					else
 					{
-						T(output, 0, totalLength + outgoingMacLength, 1);
+						SendNoWait(output, 0, totalLength + outgoingMacLength, 1);
 					}
 				}
 				catch (Exception sendError)
@@ -1169,7 +1169,7 @@ namespace SshTransport
 					{
 						try
 						{
-							base.n(false, false);
+							base.SetSocketConnected(false, false);
 						}
 						finally
 						{
@@ -1199,9 +1199,9 @@ namespace SshTransport
 		/// <summary>
 		/// Closes the connection.
 		/// </summary>
-		internal override void Io()
+		internal override void CloseConnection()
 		{
-			bool connected = to();
+			bool connected = IsConnected();
 			if (!connected)
 			{
 				return;
@@ -1215,10 +1215,10 @@ namespace SshTransport
 					Closing = true;
 					while (sending || awaitingReply)
 					{
-						this.Ln();
+						this.WaitForData();
 					}
 				}
-				base.Io();
+				base.CloseConnection();
 				Closing = false;
 				CollectionUtil.PulseAll(dnx);
 			}
@@ -1241,8 +1241,8 @@ namespace SshTransport
 			{
 				while (pendingPackets.GetCount() == 0)
 				{
-					this.Ln();
-					if (!to())
+					this.WaitForData();
+					if (!IsConnected())
 					{
 						message = "Encountered error while waiting for packet: remote end disconnected.";
 						throw new SshException(1001, message);
@@ -1668,8 +1668,8 @@ namespace SshTransport
 				while (channel.GetRemoteWindow() == 0)
 				{
 					// wait for an SSH_MSG_CHANNEL_WINDOW_ADJUST to come in
-					this.Ln();
-					if (!to() || channel.IsCloseSent())
+					this.WaitForData();
+					if (!IsConnected() || channel.IsCloseSent())
 					{
 						String message = "Cannot send channel data: remote end disconnected before adjusting window.";
 						throw new SshException(1001, message);
@@ -1774,7 +1774,7 @@ namespace SshTransport
 		{
 			try
 			{
-				q(data, 0, count);
+				Send(data, 0, count);
 			}
 			catch (SshException error)
 			{
@@ -1788,7 +1788,7 @@ namespace SshTransport
 						channel = (SshSessionChannel) CollectionUtil.Get(Channels, keys.Current);
 						channel.SetPendingRequests(channel.GetPendingRequests() | 4);
 					}
-					blockedOutput.O(data, ct(), count - ct());
+					blockedOutput.O(data, GetPartialSendLength(), count - GetPartialSendLength());
 				}
 				throw error;
 			}
@@ -1929,7 +1929,7 @@ namespace SshTransport
 			CurrentChannelIndex = 0;
 			Channels.Clear();
 			pendingPackets.Clear();
-			tm();
+			ClearHeld();
 			this.ExchangeVersions();
 			StartKeyExchange();
 		}
@@ -1940,16 +1940,16 @@ namespace SshTransport
 		{
 			SendVersion(SshVersion);
 			Log("Sending local version: \"" + SshVersion + "\".");
-			OS(SshVersion);
-			OY(SshConstants.dnr);
-			base.c(true);
+			SendLine(SshVersion);
+			SetEndOfLine(SshConstants.dnr);
+			base.SetLineMode(true);
 
 			// read lines until one starts with "SSH-"
 			String line = null;
 			string received = "";
 			for (;;)
 			{
-				line = this.OK(1024);
+				line = this.ReadLine(1024);
 				received += line;
 				if (!line.StartsWith("SSH-") && received.Length < 65536)
 				{
@@ -1966,13 +1966,13 @@ namespace SshTransport
 				{
 					throw error;
 				}
-				base.b(error);
+				base.ReportError(error);
 				break;
 			}
 			Log("Read remote version string: \"" + line + "\".");
 			ReceiveVersion(received);
-			base.c(false);
-			OY(SshConstants.k);
+			base.SetLineMode(false);
+			SetEndOfLine(SshConstants.k);
 		}
 
 		/// <summary>
@@ -2187,7 +2187,7 @@ namespace SshTransport
 		protected internal void StartKeyExchange()
 		{
 			String message;
-			bool connected = to();
+			bool connected = IsConnected();
 			if (!connected)
 			{
 				throw new SshException(1001, "Action impossible while not connected.");
@@ -2202,17 +2202,17 @@ namespace SshTransport
 				SendKexInit();
 
 				// SSH_MSG_KEXINIT -- Receive
-				this.OU(true);
+				this.SetAcceptData(true);
 
 				while (KeyExchangeState != 4)
 				{
-					connected = to();
+					connected = IsConnected();
 					if (!connected)
 					{
 						message = "Other end disconnected during key negotiation.";
 						throw new SshException(1001, message);
 					}
-					this.Ln();
+					this.WaitForData();
 				}
 			}
 			finally
@@ -2850,7 +2850,7 @@ namespace SshTransport
 		{
 			string channelType;
 			SshPacket request, reply;
-			bool connected = to();
+			bool connected = IsConnected();
 			if (!connected)
 			{
 				throw new SshException(1001, "Action impossible while not connected.");
@@ -3141,7 +3141,7 @@ namespace SshTransport
 			// Send outstanding data on the channel
 			this.FlushPendingData(channel);
 
-			if (!(channel.GetRemoteWindow() <= 0 || T() != 0))
+			if (!(channel.GetRemoteWindow() <= 0 || GetTimeout() != 0))
 			{
 				channel.SetPendingRequests(channel.GetPendingRequests() & -2);
 				if (channel.IsIdle())
@@ -3205,7 +3205,7 @@ namespace SshTransport
 			}
 			else
 			{
-				this.f(blockedOutput.j(), 1);
+				this.Send(blockedOutput.j(), 1);
 				blockedOutput.G();
 			}
 		}
@@ -3273,7 +3273,7 @@ namespace SshTransport
 					String description = packet.ReadString();
 					packet.ReadString();
 					Log("Disconnected: [" + reason + "] " + description);
-					base.n(false, false);
+					base.SetSocketConnected(false, false);
 					break;
 				}
 				case 2:
@@ -3364,7 +3364,7 @@ namespace SshTransport
 					}
 					catch (SshException error)
 					{
-						base.b(error);
+						base.ReportError(error);
 					}
 					if (channel != null)
 					{
@@ -3580,7 +3580,7 @@ namespace SshTransport
 		/// <summary>
 		/// Called when data is available and needs to be parsed.
 		/// </summary>
-		public override void Jk(byte[] data, bool flag)
+		public override void OnDataIn(byte[] data, bool flag)
 		{
 			try
 			{
@@ -3593,11 +3593,11 @@ namespace SshTransport
 				if (logDebug)
 				{
 					DebugLog("Received " + data.Length + " bytes:\r\n" + ToHexDump(data));
-					DebugLog("Parameters:\r\n  SingleLineMode:  " + m() + "\r\n  ProcessState:    " + inState + "\r\n  InRead:          " + inRead + "\r\n  InDecrypted:     " + inDecrypted + "\r\n  InPacketLength:  " + inPacketLength + "\r\n  BlockSize:       " + incomingBlockSize + "\r\n  InMacLength:     " + incomingMacLength + "\r\n  InMacIndex:      " + inMacIndex + "\r\n");
+					DebugLog("Parameters:\r\n  SingleLineMode:  " + IsDeliveringData() + "\r\n  ProcessState:    " + inState + "\r\n  InRead:          " + inRead + "\r\n  InDecrypted:     " + inDecrypted + "\r\n  InPacketLength:  " + inPacketLength + "\r\n  BlockSize:       " + incomingBlockSize + "\r\n  InMacLength:     " + incomingMacLength + "\r\n  InMacIndex:      " + inMacIndex + "\r\n");
 				}
 
 				// buffer not processed in single line mode
-				if (!m())
+				if (!IsDeliveringData())
 				{
 					return;
 				}
@@ -3787,7 +3787,7 @@ namespace SshTransport
 			}
 			catch (Exception error)
 			{
-				this.j((error is SshException) ? (SshException) error : new SshException(error));
+				this.CloseOnError((error is SshException) ? (SshException) error : new SshException(error));
 			}
 		}
 
@@ -3888,7 +3888,7 @@ namespace SshTransport
 			length = packet.n() - start;
 			paddedLength = length + (16 - length % 16);
 
-			if (D() && data[start] == 50)
+			if (MasksPasswords() && data[start] == 50)
 			{
 				// USERAUTH_REQUEST may contain a password
 				data = this.MaskPassword(data, start);
@@ -4139,7 +4139,7 @@ namespace SshTransport
 		/// <summary>
 		/// Called when this object's output becomes unblocked.
 		/// </summary>
-		public override void Ix()
+		public override void OnReadyToSend()
 		{
 			ProcessChannelFlags(1);
 		}

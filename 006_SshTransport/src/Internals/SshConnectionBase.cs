@@ -7,9 +7,9 @@ namespace SshTransport
 {
 	/// <summary>
 	/// The TCP connection under the SSH transport (SshTransportBase), over the part's socket client
-	/// (SocketEngine): connects to the remote host and port (n(true, true), tQ, tW, OD), sends
-	/// (q, T, f), and hands received bytes on: in line mode (c(true)) to the line reader OK, else,
-	/// while data is accepted (OU), to Jk. Waiting (Ln) and every state change go through the lock
+	/// (SocketEngine): connects to the remote host and port (SetSocketConnected(true, true), GetRemoteHost, tW, SetRemotePort), sends
+	/// (Send, SendNoWait), and hands received bytes on: in line mode (SetLineMode(true)) to the line reader ReadLine, else,
+	/// while data is accepted (SetAcceptData), to OnDataIn. Waiting (WaitForData) and every state change go through the lock
 	/// dnx, which the receiving thread takes too.
 	/// </summary>
 	internal abstract class SshConnectionBase
@@ -49,12 +49,12 @@ namespace SshTransport
 		public virtual void OnDisconnectEvent(int code, string description) { }
 
 		/// <summary>Called when blocked output can be sent again (sends here never block).</summary>
-		public virtual void Ix() { }
+		public virtual void OnReadyToSend() { }
 
 		/// <summary>Called with the received bytes while they are accepted and not read as lines.</summary>
-		public virtual void Jk(byte[] data, bool endOfData) { }
+		public virtual void OnDataIn(byte[] data, bool endOfData) { }
 
-		/// <summary>Called every second while connected (E starts the timer).</summary>
+		/// <summary>Called every second while connected (StartIdleTimer starts the timer).</summary>
 		internal virtual void OnIdleTimeout(int elapsed) { }
 
 		/// <summary>Reads or sets a "Name=Value" configuration setting; none of its own.</summary>
@@ -63,7 +63,7 @@ namespace SshTransport
 		/// <summary>Back to the settings of a new connection.</summary>
 		public virtual void ResetSession()
 		{
-			n(false, false);
+			SetSocketConnected(false, false);
 			timeout = 60;
 			lineMode = false;
 			acceptData = true;
@@ -71,40 +71,39 @@ namespace SshTransport
 		}
 
 		/// <summary>Closes the connection.</summary>
-		internal virtual void Io() { n(false, false); }
+		internal virtual void CloseConnection() { SetSocketConnected(false, false); }
 
 		// settings
 
 		public void SetRemoteHost(string value) { remoteHost = value ?? ""; }
-		public void OD(int value) { remotePort = value; }
-		public string tQ() { return remoteHost; }
+		public void SetRemotePort(int value) { remotePort = value; }
+		public string GetRemoteHost() { return remoteHost; }
 		public int tW() { return remotePort; }
-		public string z() { return remoteHost; }
 
 		/// <summary>The remote host's address once connected.</summary>
-		public string tr()
+		public string GetRemoteAddress()
 		{
 			try { return System.Net.Dns.GetHostAddresses(remoteHost)[0].ToString(); }
 			catch (Exception) { return remoteHost; }
 		}
 
 		/// <summary>Timeout in seconds (0: none).</summary>
-		public void Is(int value) { timeout = value; }
-		public int T() { return timeout; }
+		public void SetTimeout(int value) { timeout = value; }
+		public int GetTimeout() { return timeout; }
 
-		public void X(bool value) { linger = value; }
-		public void OW(int value) { inBufferSize = value; }
-		public void OG(bool value) { tcpKeepAlive = value; }
+		public void SetLinger(bool value) { linger = value; }
+		public void SetInBufferSize(int value) { inBufferSize = value; }
+		public void SetTcpKeepAlive(bool value) { tcpKeepAlive = value; }
 
 		/// <summary>Accepts received data (true) or holds it until accepted.</summary>
-		public void OU(bool value)
+		public void SetAcceptData(bool value)
 		{
 			acceptData = value;
 			DeliverHeld();
 		}
 
-		/// <summary>Line mode: received bytes wait for OK instead of going to Jk.</summary>
-		public void c(bool value)
+		/// <summary>Line mode: received bytes wait for ReadLine instead of going to OnDataIn.</summary>
+		public void SetLineMode(bool value)
 		{
 			lock (dnx)
 			{
@@ -113,20 +112,20 @@ namespace SshTransport
 			}
 		}
 
-		/// <summary>Whether received bytes go to Jk (not in line mode, data accepted).</summary>
-		public bool m() { return !lineMode && acceptData; }
+		/// <summary>Whether received bytes go to OnDataIn (not in line mode, data accepted).</summary>
+		public bool IsDeliveringData() { return !lineMode && acceptData; }
 
-		/// <summary>The line end that OS writes and OK reads up to.</summary>
-		public void OY(byte[] value) { endOfLine = value ?? SshConstants.k; }
+		/// <summary>The line end that SendLine writes and ReadLine reads up to.</summary>
+		public void SetEndOfLine(byte[] value) { endOfLine = value ?? SshConstants.k; }
 
 		/// <summary>Compares two texts ignoring case (0 when equal).</summary>
-		public int c(string a, string b) { return string.Compare(a, b, StringComparison.OrdinalIgnoreCase); }
+		public int CompareIgnoreCase(string a, string b) { return string.Compare(a, b, StringComparison.OrdinalIgnoreCase); }
 
 		/// <summary>Whether logged user-authentication requests have their password masked.</summary>
-		public bool D() { return true; }
+		public bool MasksPasswords() { return true; }
 
 		/// <summary>Applies a "Name=Value" setting.</summary>
-		public string Om(string setting) { return ReadOption(new ConnectionOption(setting)); }
+		public string ApplySetting(string setting) { return ReadOption(new ConnectionOption(setting)); }
 
 		/// <summary>The firewall the connection goes through (type 1 HTTP tunnel, 2 SOCKS4, 3 SOCKS5).</summary>
 		public void SetFirewall(int type, string host, int port, string user, string password)
@@ -140,10 +139,10 @@ namespace SshTransport
 
 		// connection
 
-		public bool to() { return engine != null && engine.IsConnected(); }
+		public bool IsConnected() { return engine != null && engine.IsConnected(); }
 
 		/// <summary>Connects (true) or disconnects (false).</summary>
-		public void n(bool connect, bool wait)
+		public void SetSocketConnected(bool connect, bool wait)
 		{
 			if (!connect)
 			{
@@ -154,7 +153,7 @@ namespace SshTransport
 			}
 			lock (dnx)
 			{
-				if (to()) return;
+				if (IsConnected()) return;
 				closeError = null;
 				lastReceived = ByteUtil.G();
 				engine = new SocketEngine(new Listener(this));
@@ -180,16 +179,16 @@ namespace SshTransport
 			}
 		}
 
-		public void OE(bool connect) { n(connect, true); }
+		public void SetSocketConnected(bool connect) { SetSocketConnected(connect, true); }
 
 		/// <summary>Drops the bytes held from an earlier connection.</summary>
-		public void tm()
+		public void ClearHeld()
 		{
 			lock (dnx) { held.SetLength(0); }
 		}
 
 		/// <summary>Starts the idle timer (OnIdleTimeout every second).</summary>
-		public void E()
+		public void StartIdleTimer()
 		{
 			StopTimer();
 			idleStart = ByteUtil.G();
@@ -197,7 +196,7 @@ namespace SshTransport
 			{
 				lock (dnx)
 				{
-					if (!to()) return;
+					if (!IsConnected()) return;
 					try { OnIdleTimeout((int)((ByteUtil.G() - idleStart) / 1000)); }
 					catch (Exception error) { OnErrorMessage(SshException.GetCode(error), SshException.GetMessage(error)); }
 				}
@@ -217,7 +216,7 @@ namespace SshTransport
 		/// doesn't waits in short steps (its condition may change before it gets the lock) and times
 		/// out when nothing has arrived for the timeout.
 		/// </summary>
-		protected internal void Ln()
+		protected internal void WaitForData()
 		{
 			if (Monitor.IsEntered(dnx))
 			{
@@ -239,7 +238,7 @@ namespace SshTransport
 
 		// sending
 
-		public void q(byte[] data, int offset, int count)
+		public void Send(byte[] data, int offset, int count)
 		{
 			try
 			{
@@ -252,25 +251,25 @@ namespace SshTransport
 		}
 
 		/// <summary>Sends without waiting for the peer (the socket write completes at once here).</summary>
-		public void T(byte[] data, int offset, int count, int flags) { q(data, offset, count); }
+		public void SendNoWait(byte[] data, int offset, int count, int flags) { Send(data, offset, count); }
 
-		public void f(byte[] data, int flags) { q(data, 0, data.Length); }
+		public void Send(byte[] data, int flags) { Send(data, 0, data.Length); }
 
 		/// <summary>Bytes of the last send that went out before it blocked (sends never block here).</summary>
-		public int ct() { return 0; }
+		public int GetPartialSendLength() { return 0; }
 
 		/// <summary>Sends a text line.</summary>
-		public void OS(string line)
+		public void SendLine(string line)
 		{
 			byte[] text = System.Text.Encoding.ASCII.GetBytes(line);
 			byte[] data = new byte[text.Length + endOfLine.Length];
 			Array.Copy(text, data, text.Length);
 			Array.Copy(endOfLine, 0, data, text.Length, endOfLine.Length);
-			q(data, 0, data.Length);
+			Send(data, 0, data.Length);
 		}
 
 		/// <summary>Reads a line (without its end) of at most max bytes, waiting for it.</summary>
-		public string OK(int max)
+		public string ReadLine(int max)
 		{
 			lock (dnx)
 			{
@@ -286,11 +285,11 @@ namespace SshTransport
 						held.Write(data, skip, data.Length - skip);
 						return System.Text.Encoding.ASCII.GetString(data, 0, length);
 					}
-					if (!to())
+					if (!IsConnected())
 					{
 						throw new SshException(1001, "The connection closed before a line was read.");
 					}
-					Ln();
+					WaitForData();
 				}
 			}
 		}
@@ -310,16 +309,16 @@ namespace SshTransport
 		// errors
 
 		/// <summary>Reports an error that leaves the connection open.</summary>
-		public void b(SshException error) { OnErrorMessage(error.G(), error.Message); }
+		public void ReportError(SshException error) { OnErrorMessage(error.G(), error.Message); }
 
-		public void Jx(int code, string message) { OnErrorMessage(code, message); }
+		public void ReportError(int code, string message) { OnErrorMessage(code, message); }
 
 		/// <summary>Reports an error in the received data and closes the connection; GetCloseError keeps it.</summary>
-		public void j(SshException error)
+		public void CloseOnError(SshException error)
 		{
 			closeError = error;
 			OnErrorMessage(error.G(), error.Message);
-			n(false, false);
+			SetSocketConnected(false, false);
 		}
 
 		/// <summary>The error in the received data that closed the last connection, if one did.</summary>
@@ -331,10 +330,10 @@ namespace SshTransport
 		{
 			lock (dnx)
 			{
-				if (!m() || held.Length == 0) return;
+				if (!IsDeliveringData() || held.Length == 0) return;
 				byte[] data = held.ToArray();
 				held.SetLength(0);
-				Jk(data, false);
+				OnDataIn(data, false);
 				Monitor.PulseAll(dnx);
 			}
 		}
@@ -344,11 +343,11 @@ namespace SshTransport
 			lock (dnx)
 			{
 				// Bytes read before a close that another thread has made since are of no use.
-				if (!to()) return;
+				if (!IsConnected()) return;
 				lastReceived = ByteUtil.G();
-				if (m() && held.Length == 0)
+				if (IsDeliveringData() && held.Length == 0)
 				{
-					Jk(data, false);
+					OnDataIn(data, false);
 				}
 				else
 				{

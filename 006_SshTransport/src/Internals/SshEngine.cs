@@ -57,7 +57,7 @@ namespace SshTransport
 		/// <summary>Reads a "Name" or sets a "Name=Value" setting of the session.</summary>
 		public string Config(string option) { return session.ReadOption(new ConnectionOption(option)); }
 
-		public bool IsConnected() { return session.to(); }
+		public bool IsConnected() { return session.IsConnected(); }
 
 		/// <summary>Connects (true) or disconnects (false).</summary>
 		public void SetConnected(bool connect)
@@ -65,8 +65,8 @@ namespace SshTransport
 			if (connect)
 			{
 				session.SetRemoteHost(sshHost);
-				session.OD(sshPort);
-				session.Is(timeout);
+				session.SetRemotePort(sshPort);
+				session.SetTimeout(timeout);
 				session.SetFirewall(firewallType, firewallHost, firewallPort, firewallUser, firewallPassword);
 			}
 			try
@@ -95,7 +95,7 @@ namespace SshTransport
 		/// <summary>Closes a channel.</summary>
 		public void CloseChannel(string channel)
 		{
-			if (session.to()) session.CloseChannelById(channel);
+			if (session.IsConnected()) session.CloseChannelById(channel);
 		}
 
 		/// <summary>Lets pending events run; the session's receiving thread hands data on by itself.</summary>
@@ -103,7 +103,7 @@ namespace SshTransport
 
 		public void Dispose()
 		{
-			if (session.to()) session.SetConnected(false);
+			if (session.IsConnected()) session.SetConnected(false);
 		}
 
 		// session events, handed to the channel adapter
