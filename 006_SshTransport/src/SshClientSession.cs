@@ -183,9 +183,9 @@ namespace SshTransport {
 			base.ResetSession();
 			InitializeDefaults();
 		}
-		protected internal void GetKexAlgorithms() { }
+		protected internal void OnReconnected() { }
 		protected internal void OnReconnectAttempt(int code, string message, int attempt, int remaining) { }
-		protected internal void GetHostKeyAlgorithmArray() {
+		protected internal void Reconnect() {
 			if(IsConnected()) {
 				return;
 			}
@@ -204,7 +204,7 @@ namespace SshTransport {
 					SetConnected(true);
 					if(IsConnected()) {
 						this.retryCount=0;
-						GetKexAlgorithms();
+						OnReconnected();
 					}
 				}
 				catch(Exception ex) {
@@ -217,7 +217,7 @@ namespace SshTransport {
 				}
 			}
 		}
-		protected internal void GetRemotePort() {
+		protected internal void TryReconnect() {
 			if(reconnecting) {
 				return;
 			}
@@ -227,7 +227,7 @@ namespace SshTransport {
 				}
 				try {
 					reconnecting=true;
-					this.GetHostKeyAlgorithmArray();
+					this.Reconnect();
 					this.retryCount=0;
 				}
 				catch(Exception ex) {
@@ -268,7 +268,7 @@ namespace SshTransport {
 					ClearHeld();
 				}
 				lock(dnx) {
-					this.GetRemotePort();
+					this.TryReconnect();
 				}
 				return;
 			}
@@ -460,10 +460,10 @@ namespace SshTransport {
 			AuthenticateUser("ssh-connection");
 			StartIdleTimer();
 		}
-		public void GetEncryptionAlgorithms() {
+		public void Disconnect() {
 			SetConnected(false);
 		}
-		public string ExecuteAndGetOutput(string remoteHost,int remotePort,string originAddress,int originPort) {
+		public string OpenTunnelChannel(string remoteHost,int remotePort,string originAddress,int originPort) {
 			SshSessionChannel channel=OpenChannel(remoteHost,remotePort,originAddress,originPort);
 			string channelId=string.Concat((object)channel.GetLocalId());
 			return channelId;

@@ -86,7 +86,7 @@ namespace SshTransport
 		/// <summary>Opens a direct-tcpip channel to host:port and gives its id.</summary>
 		public string OpenChannel(string host, int port, string originHost, int originPort)
 		{
-			return session.ExecuteAndGetOutput(host, port, originHost, originPort);
+			return session.OpenTunnelChannel(host, port, originHost, originPort);
 		}
 
 		public void Send(string channel, byte[] data) { session.SendChannelMessage(channel, data); }
