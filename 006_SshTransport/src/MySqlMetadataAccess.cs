@@ -102,7 +102,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		if (isHandle)
 		{
 			this.connection = (DataConnectionHandle)((IDataConnection)dataConnection);
-			this.dataTypeExtension = this.connection.ct();
+			this.dataTypeExtension = this.connection.CreateDataTypeExtension();
 		}
 	}
 
@@ -133,7 +133,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 
 	public override DbOption GetDbOption()
 	{
-		DbOption result = connection.cm();
+		DbOption result = connection.BuildOptions();
 		return result;
 	}
 
@@ -465,7 +465,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 											bool keyOnly = SecurityHelpers.ParseBool(isKey, false);
 											rows = new ParameterCollection<MetadataRow>();
 											// The columns of the views of the name or pattern (none: of every view), not of the tables.
-											foreach (TableInfo view in connection.r(catalogName, schemaName, tableName)) rows.AddRange(this.GetColumnRows(catalogName, schemaName, view.GetTableName(), columnName, keyOnly ? 3 : 1, includePseudoColumns, customViewColumns));
+											foreach (TableInfo view in connection.ListViews(catalogName, schemaName, tableName)) rows.AddRange(this.GetColumnRows(catalogName, schemaName, view.GetTableName(), columnName, keyOnly ? 3 : 1, includePseudoColumns, customViewColumns));
 										}
 										else
 										{
@@ -682,7 +682,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	private ParameterCollection<MetadataRow> GetCatalogs(ParameterCollection<ColumnOverride> customColumns) {
 		CatalogInfo[] catalogs = null;
 		try{
-			catalogs = connection.b();
+			catalogs = connection.ListCatalogs();
 		}catch(System.Exception ex){
 			throw new SerializationException("GetSchemas", SecurityHelpers.GetMessage(ex), ex);
 		}
@@ -720,7 +720,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	private ParameterCollection<MetadataRow> GetSchemas(string catalog) {
 		SchemaInfo[] schemas = null;
 		try{
-			schemas = connection.E(catalog);
+			schemas = connection.ListSchemas(catalog);
 		}catch(System.Exception ex){
 			throw new SerializationException("GetCatalogs", SecurityHelpers.GetMessage(ex), ex);
 		}
@@ -761,7 +761,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	private ParameterCollection<MetadataRow> GetTables(string catalog, string schema, string tableName, string[] tableTypes, ParameterCollection<ColumnOverride> customColumns)
 	{
 		TableQueryOptions options = new TableQueryOptions();
-		options.p = connection.Qt(DbOptions.ExpandCatalogSchemas, true);
+		options.p = connection.GetConfigAsBoolean(DbOptions.ExpandCatalogSchemas, true);
 		options.g = false;
 		options.K = MySqlProviderConfig.OptionBuilder.GetConfigAsBoolean(DbOptions.SortTables, true);
 		TableSet tables;
@@ -772,11 +772,11 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			bool noCustomTypes = MySqlProviderConfig.OptionBuilder.GetConfigAsObject(DbOptions.CustomizedTableTypes, (object)null) == null;
 			if (!noCustomTypes)
 			{
-				tables = connection.f(catalog, schema, tableName, tableTypes, options);
+				tables = connection.ListCustomTables(catalog, schema, tableName, tableTypes, options);
 			}
 			else
 			{
-				tables = connection.t(catalog, schema, tableName, tableTypes, options);
+				tables = connection.ListTables(catalog, schema, tableName, tableTypes, options);
 			}
 		}
 		catch (System.Exception ex)
@@ -837,7 +837,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	// </summary>
 	private ParameterCollection<MetadataRow> GetIdentities()
 	{
-		TransactionBatch batch = connection.ss();
+		TransactionBatch batch = connection.GetLastBatch();
 		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		if (batch != null)
 		{
@@ -927,7 +927,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				// When the batch kept no result rows, the identities come from the LastResultInfo
 				// result instead. If that cannot be read, the rows built so far, none, are
 				// returned.
-				ExecutionInfoReader reader = connection.j();
+				ExecutionInfoReader reader = connection.GetExecutionInfo();
 				IResultSet resultSet;
 				ColumnInfoSet metadata;
 				try
@@ -1005,7 +1005,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	private ParameterCollection<MetadataRow> GetIndexes(string catalog, string schema, string tableName)
 	{
 		IndexInfoSet indexes = null;
-		indexes = connection.m(catalog, schema, tableName);
+		indexes = connection.ListIndexes(catalog, schema, tableName);
 		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		bool check = !SecurityHelpers.HasLikeWildcard(this.schemaNamePattern, null) || this.schemaNamePattern == null;
 		if (!check)
@@ -1054,7 +1054,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	// </returns>
 	private ParameterCollection<MetadataRow> GetViews(string catalog, string schema, string viewName, ParameterCollection<ColumnOverride> customColumns)
 	{
-		TableSet views = connection.r(catalog, schema, viewName);
+		TableSet views = connection.ListViews(catalog, schema, viewName);
 		bool check = !SecurityHelpers.HasLikeWildcard(this.schemaNamePattern, null) || this.schemaNamePattern == null;
 		if (!check)
 		{
@@ -1120,7 +1120,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	// </returns>
 	private ParameterCollection<MetadataRow> GetTablesAndViews(string catalog, string schema, string tableName)
 	{
-		TableSet tables = connection.T(catalog, schema, tableName, false);
+		TableSet tables = connection.ListTablesAndViews(catalog, schema, tableName, false);
 		bool check = !SecurityHelpers.HasLikeWildcard(this.schemaNamePattern, null) || this.schemaNamePattern == null;
 		if (!check)
 		{
@@ -1132,7 +1132,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			tables.G(5, this.tableNamePattern, "TableName");
 		}
 		// Sorting follows the SortTables option, which defaults to true.
-		check = !connection.Qt(DbOptions.SortTables, true);
+		check = !connection.GetConfigAsBoolean(DbOptions.SortTables, true);
 		if (!check)
 		{
 			tables.U();
@@ -1251,11 +1251,11 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		{
 			try
 			{
-				columns = connection.X(catalog, schema, tableName);
+				columns = connection.ListColumnSet(catalog, schema, tableName);
 			}
 			catch (System.Exception ex)
 			{
-				connection.QB(CryptoWrapException.GetMessage(ex), 1);
+				connection.LogError(CryptoWrapException.GetMessage(ex), 1);
 			}
 		}
 		else
@@ -1265,19 +1265,19 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			options.E = false;
 			options.X = true;
 			// The extra column is requested only when the ShowAPICallColumn property is true.
-			check = connection.QI("ShowAPICallColumn", false);
+			check = connection.GetBooleanProperty("ShowAPICallColumn", false);
 			if (check)
 			{
 				options.u = true;
 			}
 			try
 			{
-				ColumnInfo[] columnInfos = connection.b(catalog, schema, tableName, options);
+				ColumnInfo[] columnInfos = connection.ListColumns(catalog, schema, tableName, options);
 				columns = new ColumnInfoSet(columnInfos);
 			}
 			catch (System.Exception ex)
 			{
-				connection.QB(CryptoWrapException.GetMessage(ex), 1);
+				connection.LogError(CryptoWrapException.GetMessage(ex), 1);
 			}
 		}
 		check = !SecurityHelpers.HasLikeWildcard(this.schemaNamePattern, null) || this.schemaNamePattern == null;
@@ -1483,7 +1483,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	// Returns the keycolumns metadata. Primary keys only
 	private ParameterCollection<MetadataRow> GetPrimaryKeys(string catalog, string schema, string tableName)
 	{
-		ColumnInfoSet columns = connection.X(catalog, schema, tableName);
+		ColumnInfoSet columns = connection.ListColumnSet(catalog, schema, tableName);
 		ColumnInfoSet keys = new ColumnInfoSet();
 		ColumnInfo[] items = columns.K();
 		for (int index = 0; index < items.Length; index++)
@@ -1508,9 +1508,9 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		if (isExport)
 		{
 			try{
-				foreignKeys = connection.g(catalog, schema, tableName, 2);
+				foreignKeys = connection.ListForeignKeys(catalog, schema, tableName, 2);
 			}catch(System.Exception ex){
-				connection.QB(CryptoWrapException.GetMessage(ex), 1);
+				connection.LogError(CryptoWrapException.GetMessage(ex), 1);
 			}
 
 			result = this.FormatForeignKeys(foreignKeys, "FOREIGNKEY_TYPE_EXPORT");
@@ -1518,9 +1518,9 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		else
 		{
 			try{
-				foreignKeys = connection.g(catalog, schema, tableName, 1);
+				foreignKeys = connection.ListForeignKeys(catalog, schema, tableName, 1);
 			}catch(System.Exception ex){
-				connection.QB(CryptoWrapException.GetMessage(ex), 1);
+				connection.LogError(CryptoWrapException.GetMessage(ex), 1);
 			}
 			result = this.FormatForeignKeys(foreignKeys, "FOREIGNKEY_TYPE_IMPORT");
 		}
@@ -1529,7 +1529,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 
 	// Gets a metadata of the Procedures as a list of rows.
 	private ParameterCollection<MetadataRow> GetProcedures(string catalog, string schema, string procedureName, string procedureType) {
-		ProcedureSet procedures = connection.M(catalog, schema, procedureName, false);
+		ProcedureSet procedures = connection.ListProcedures(catalog, schema, procedureName, false);
 		bool check = !SecurityHelpers.HasLikeWildcard(this.schemaNamePattern, null) || this.schemaNamePattern == null;
 		if (!check) {
 			procedures.G(5, this.schemaNamePattern, "SchemaName");
@@ -1560,7 +1560,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 
 	// Gets a metadata of the SP parameters as a list of rows.
 	private ParameterCollection<MetadataRow> GetProcedureParameters(string catalog, string schema, string procedureName, string parameterName) {
-		ParameterCollection procedureParameters = connection.A(catalog, schema, procedureName);
+		ParameterCollection procedureParameters = connection.ListProcedureParameters(catalog, schema, procedureName);
 		bool check = !SecurityHelpers.HasLikeWildcard(this.schemaNamePattern, null) || this.schemaNamePattern == null;
 		if (!check) {
 			procedureParameters.G(5, this.schemaNamePattern, "SchemaName");
@@ -1629,7 +1629,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		{
 			replicate = SqlParser.Parse(query).GetReplicate();
 		}
-		ReplicateStatus status = ReplicateStatus.H(this.connection, this.connection.nm());
+		ReplicateStatus status = ReplicateStatus.H(this.connection, this.connection.GetReplicationHandle());
 		status.O(replicate);
 		while (status.w())
 		{
@@ -2506,8 +2506,8 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		}
 		rows.Add(CreateSqlInfoRow("AGGREGATE_FUNCTIONS", aggregates));
 		rows.Add(CreateSqlInfoRow("COUNT", this.HasCapability("count") ? "YES" : "NO"));
-		rows.Add(CreateSqlInfoRow("IDENTIFIER_QUOTE_OPEN_CHAR", connection.Qk(DbOptions.IdentifierOpenQuote, "[")));
-		rows.Add(CreateSqlInfoRow("IDENTIFIER_QUOTE_CLOSE_CHAR", connection.Qk(DbOptions.IdentifierCloseQuote, "]")));
+		rows.Add(CreateSqlInfoRow("IDENTIFIER_QUOTE_OPEN_CHAR", connection.GetConfigAsString(DbOptions.IdentifierOpenQuote, "[")));
+		rows.Add(CreateSqlInfoRow("IDENTIFIER_QUOTE_CLOSE_CHAR", connection.GetConfigAsString(DbOptions.IdentifierCloseQuote, "]")));
 		TextBuffer operators = new TextBuffer();
 		check = GetSupportedOperators() != null;
 		if (check)
@@ -2579,27 +2579,27 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			}
 		}
 		rows.Add(CreateSqlInfoRow("SUBQUERIES", (this.HasCapability("subqueries") || this.HasCapability("subqueriesfull")) ? subqueries : "NO"));
-		rows.Add(CreateSqlInfoRow("STRING_FUNCTIONS", FormatStringFunctions(connection.MM(DbOptions.StringFunctions))));
-		rows.Add(CreateSqlInfoRow("NUMERIC_FUNCTIONS", FormatNumericFunctions(connection.MM(DbOptions.NumericFunctions))));
-		rows.Add(CreateSqlInfoRow("TIMEDATE_FUNCTIONS", FormatTimeDateFunctions(connection.MM(DbOptions.TimeDateFunctions))));
-		rows.Add(CreateSqlInfoRow("REPLICATION_SKIP_TABLES", connection.Qk(DbOptions.ReplicationSkipTables, null)));
-		rows.Add(CreateSqlInfoRow("REPLICATION_TIMECHECK_COLUMNS", connection.Qk(DbOptions.ReplicationTimeCheckColumns, null)));
-		rows.Add(CreateSqlInfoRow("IDENTIFIER_PATTERN", connection.Qk(DbOptions.IdentifierPattern, null)));
-		rows.Add(CreateSqlInfoRow("SUPPORT_TRANSACTION", connection.Qt(DbOptions.SupportTransaction, false) ? "YES" : "NO"));
-		object dialect = connection.MP(DbOptions.Dialect);
+		rows.Add(CreateSqlInfoRow("STRING_FUNCTIONS", FormatStringFunctions(connection.GetConfigAsString(DbOptions.StringFunctions))));
+		rows.Add(CreateSqlInfoRow("NUMERIC_FUNCTIONS", FormatNumericFunctions(connection.GetConfigAsString(DbOptions.NumericFunctions))));
+		rows.Add(CreateSqlInfoRow("TIMEDATE_FUNCTIONS", FormatTimeDateFunctions(connection.GetConfigAsString(DbOptions.TimeDateFunctions))));
+		rows.Add(CreateSqlInfoRow("REPLICATION_SKIP_TABLES", connection.GetConfigAsString(DbOptions.ReplicationSkipTables, null)));
+		rows.Add(CreateSqlInfoRow("REPLICATION_TIMECHECK_COLUMNS", connection.GetConfigAsString(DbOptions.ReplicationTimeCheckColumns, null)));
+		rows.Add(CreateSqlInfoRow("IDENTIFIER_PATTERN", connection.GetConfigAsString(DbOptions.IdentifierPattern, null)));
+		rows.Add(CreateSqlInfoRow("SUPPORT_TRANSACTION", connection.GetConfigAsBoolean(DbOptions.SupportTransaction, false) ? "YES" : "NO"));
+		object dialect = connection.GetConfigAsObject(DbOptions.Dialect);
 		// DIALECT is listed only when the option holds a value that is not a Dialect object.
 		check = dialect == null || dialect is Dialect;
 		if (!check)
 		{
 			rows.Add(CreateSqlInfoRow("DIALECT", (string)dialect));
 		}
-		rows.Add(CreateSqlInfoRow("KEY_PROPERTIES", connection.Qk(DbOptions.KeyProperties, null)));
-		rows.Add(CreateSqlInfoRow("SUPPORTS_MULTIPLE_SCHEMAS", connection.Qt(DbOptions.SupportsMultipleSchemas, false) ? "YES" : "NO"));
-		rows.Add(CreateSqlInfoRow("SUPPORTS_MULTIPLE_CATALOGS", connection.Qt(DbOptions.SupportsMultipleCatalogs, false) ? "YES" : "NO"));
+		rows.Add(CreateSqlInfoRow("KEY_PROPERTIES", connection.GetConfigAsString(DbOptions.KeyProperties, null)));
+		rows.Add(CreateSqlInfoRow("SUPPORTS_MULTIPLE_SCHEMAS", connection.GetConfigAsBoolean(DbOptions.SupportsMultipleSchemas, false) ? "YES" : "NO"));
+		rows.Add(CreateSqlInfoRow("SUPPORTS_MULTIPLE_CATALOGS", connection.GetConfigAsBoolean(DbOptions.SupportsMultipleCatalogs, false) ? "YES" : "NO"));
 		rows.Add(CreateSqlInfoRow("DataSyncVersion".ToUpper(), ProviderConfig.GetDefaultValue("DataSyncVersion")));
 		rows.Add(CreateSqlInfoRow("DataSyncCategory".ToUpper(), ProviderConfig.GetDefaultValue("DataSyncCategory")));
 		rows.Add(CreateSqlInfoRow("SUPPORTSENHANCEDSQL", SupportsEnhancedSql(dataConnection) ? "true" : "false"));
-		rows.Add(CreateSqlInfoRow("SUPPORTS_BATCH_OPERATIONS", (connection.MR("bulkinsert") || connection.MR("bulkupdate") || connection.MR("bulkdelete")) ? "YES" : "NO"));
+		rows.Add(CreateSqlInfoRow("SUPPORTS_BATCH_OPERATIONS", (connection.HasKeyword("bulkinsert") || connection.HasKeyword("bulkupdate") || connection.HasKeyword("bulkdelete")) ? "YES" : "NO"));
 		rows.Add(CreateSqlInfoRow("SQL_CAP", GetSqlCapabilities()));
 		rows.Add(CreateSqlInfoRow("PREFERRED_CACHE_OPTIONS", (string)connection.GetDbOption(DbOptions.PreferredCacheOptions)));
 		rows.Add(CreateSqlInfoRow("ENABLE_EF_ADVANCED_QUERY", MySqlProviderConfig.OptionBuilder.GetConfigAsBoolean(DbOptions.EnableEFAdvancedQuery, false) ? "YES" : "NO"));
@@ -2659,7 +2659,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	private static bool SupportsEnhancedSql(DataConnectionHandle dataConnection)
 	{
 		bool supported = false;
-		IDataAccess access = dataConnection.sd();
+		IDataAccess access = dataConnection.GetDataAccess();
 		// The whole chain is walked. One native access anywhere in it is enough.
 		while (access != null)
 		{
@@ -2788,7 +2788,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	// Whether the capabilities string contains a capability.
 	private bool HasCapability(string capability)
 	{
-		bool result = connection.MR(capability);
+		bool result = connection.HasKeyword(capability);
 		return result;
 	}
 

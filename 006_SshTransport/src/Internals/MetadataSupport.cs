@@ -14,20 +14,20 @@ namespace SshTransport
 	internal abstract partial class DataConnectionHandle
 	{
 		/// <summary>The data-type extension the options name (DataTypeExtensionClass), if any.</summary>
-		public IDataTypeExtension ct()
+		public IDataTypeExtension CreateDataTypeExtension()
 		{
 			Type type = GetDbOption(DbOptions.DataTypeExtensionClass) as Type;
 			return type == null ? null : (IDataTypeExtension)Activator.CreateInstance(type);
 		}
 
-		public DbOption cm() { return MySqlProviderConfig.OptionBuilder.Build(); }
-		public bool Qt(DbOptions option, bool defaultValue) { return MySqlProviderConfig.OptionBuilder.GetConfigAsBoolean(option, defaultValue); }
-		public string Qk(DbOptions option, string defaultValue) { return MySqlProviderConfig.OptionBuilder.GetConfigAsString(option, defaultValue); }
-		public string MM(DbOptions option) { return MySqlProviderConfig.OptionBuilder.GetConfigAsString(option); }
-		public object MP(DbOptions option) { return MySqlProviderConfig.OptionBuilder.GetConfigAsObject(option); }
+		public DbOption BuildOptions() { return MySqlProviderConfig.OptionBuilder.Build(); }
+		public bool GetConfigAsBoolean(DbOptions option, bool defaultValue) { return MySqlProviderConfig.OptionBuilder.GetConfigAsBoolean(option, defaultValue); }
+		public string GetConfigAsString(DbOptions option, string defaultValue) { return MySqlProviderConfig.OptionBuilder.GetConfigAsString(option, defaultValue); }
+		public string GetConfigAsString(DbOptions option) { return MySqlProviderConfig.OptionBuilder.GetConfigAsString(option); }
+		public object GetConfigAsObject(DbOptions option) { return MySqlProviderConfig.OptionBuilder.GetConfigAsObject(option); }
 
 		/// <summary>Whether the provider's SQL keywords (ProviderConfig.GetKeywords) name a capability.</summary>
-		public bool MR(string capability)
+		public bool HasKeyword(string capability)
 		{
 			foreach (string keyword in SecurityHelpers.Split(ProviderConfig.GetKeywords(), ','))
 			{
@@ -37,20 +37,20 @@ namespace SshTransport
 		}
 
 		/// <summary>A boolean connection property.</summary>
-		public bool QI(string name, bool defaultValue) { return SecurityHelpers.ParseBool(GetConnectionProperty(name), defaultValue); }
+		public bool GetBooleanProperty(string name, bool defaultValue) { return SecurityHelpers.ParseBool(GetConnectionProperty(name), defaultValue); }
 
 		/// <summary>Writes an error of the metadata tables to the connection's log.</summary>
-		public void QB(string message, int level)
+		public void LogError(string message, int level)
 		{
 			if (logSink != null) logSink.Write(level, message);
 		}
 
-		public IDataAccess sd() { return access; }
-		public CatalogInfo[] b() { return GetAccess().GetCatalogs(); }
-		public SchemaInfo[] E(string catalog) { return GetAccess().GetSchemas(catalog); }
+		public IDataAccess GetDataAccess() { return access; }
+		public CatalogInfo[] ListCatalogs() { return GetAccess().GetCatalogs(); }
+		public SchemaInfo[] ListSchemas(string catalog) { return GetAccess().GetSchemas(catalog); }
 
 		/// <summary>The tables of the types given (none: every type), sorted by name when the options say so.</summary>
-		public TableSet t(string catalog, string schema, string table, string[] types, TableQueryOptions options)
+		public TableSet ListTables(string catalog, string schema, string table, string[] types, TableQueryOptions options)
 		{
 			TableSet tables = new TableSet();
 			foreach (TableInfo info in Named(GetAccess().GetTables(catalog, schema, table), table))
@@ -63,9 +63,9 @@ namespace SshTransport
 		}
 
 		/// <summary>The tables of customized types: the provider names none of its own, so the tables of the types given.</summary>
-		public TableSet f(string catalog, string schema, string table, string[] types, TableQueryOptions options) { return t(catalog, schema, table, types, options); }
+		public TableSet ListCustomTables(string catalog, string schema, string table, string[] types, TableQueryOptions options) { return ListTables(catalog, schema, table, types, options); }
 
-		public TableSet r(string catalog, string schema, string view) { return new TableSet(Named(GetAccess().GetViews(catalog, schema, view), view)); }
+		public TableSet ListViews(string catalog, string schema, string view) { return new TableSet(Named(GetAccess().GetViews(catalog, schema, view), view)); }
 
 		/// <summary>The tables of the name given (the data access lists every table of the database).</summary>
 		private static TableInfo[] Named(TableInfo[] tables, string name) { return Named(tables, name, delegate(TableInfo info) { return info.GetTableName(); }); }
@@ -77,36 +77,36 @@ namespace SshTransport
 		}
 
 		/// <summary>The tables and then the views.</summary>
-		public TableSet T(string catalog, string schema, string table, bool reserved)
+		public TableSet ListTablesAndViews(string catalog, string schema, string table, bool reserved)
 		{
 			TableSet tables = new TableSet(Named(GetAccess().GetTables(catalog, schema, table), table));
 			tables.AddRange(Named(GetAccess().GetViews(catalog, schema, table), table));
 			return tables;
 		}
 
-		public IndexInfoSet m(string catalog, string schema, string table) { return new IndexInfoSet(GetAccess().GetIndexes(catalog, schema, table)); }
-		public ColumnInfoSet X(string catalog, string schema, string table) { return new ColumnInfoSet(b(catalog, schema, table, null)); }
+		public IndexInfoSet ListIndexes(string catalog, string schema, string table) { return new IndexInfoSet(GetAccess().GetIndexes(catalog, schema, table)); }
+		public ColumnInfoSet ListColumnSet(string catalog, string schema, string table) { return new ColumnInfoSet(ListColumns(catalog, schema, table, null)); }
 
-		public ColumnInfo[] b(string catalog, string schema, string table, ColumnRequestOptions options)
+		public ColumnInfo[] ListColumns(string catalog, string schema, string table, ColumnRequestOptions options)
 		{
 			if (table != null) return GetAccess().GetColumns(catalog, schema, table);
 			// The columns of every table and view (the data access reads one table's columns).
 			List<ColumnInfo> columns = new List<ColumnInfo>();
-			foreach (TableInfo info in T(catalog, schema, null, false)) columns.AddRange(GetAccess().GetColumns(catalog, schema, info.GetTableName()));
+			foreach (TableInfo info in ListTablesAndViews(catalog, schema, null, false)) columns.AddRange(GetAccess().GetColumns(catalog, schema, info.GetTableName()));
 			return columns.ToArray();
 		}
-		public ProcedureSet M(string catalog, string schema, string procedure, bool reserved) { return new ProcedureSet(Named(GetAccess().GetProcedures(catalog, schema, procedure), procedure, delegate(SpInfo info) { return info.GetProcedureName(); })); }
+		public ProcedureSet ListProcedures(string catalog, string schema, string procedure, bool reserved) { return new ProcedureSet(Named(GetAccess().GetProcedures(catalog, schema, procedure), procedure, delegate(SpInfo info) { return info.GetProcedureName(); })); }
 
-		public ParameterCollection A(string catalog, string schema, string procedure)
+		public ParameterCollection ListProcedureParameters(string catalog, string schema, string procedure)
 		{
 			ParameterCollection parameters = new ParameterCollection();
 			// The parameters of the procedures of the name given (none: of every procedure).
-			foreach (SpInfo info in M(catalog, schema, procedure, false)) parameters.AddRange(GetAccess().GetProcedureParameters(catalog, schema, info.GetProcedureName()));
+			foreach (SpInfo info in ListProcedures(catalog, schema, procedure, false)) parameters.AddRange(GetAccess().GetProcedureParameters(catalog, schema, info.GetProcedureName()));
 			return parameters;
 		}
 
 		/// <summary>The foreign keys of a table (kind 1 imported, 2 exported), from the first link of the chain that knows relations.</summary>
-		public ForeignKeyInfo[] g(string catalog, string schema, string table, int kind)
+		public ForeignKeyInfo[] ListForeignKeys(string catalog, string schema, string table, int kind)
 		{
 			for (IDataAccess link = GetAccess(); link != null; link = link.GetNext())
 			{
@@ -117,12 +117,12 @@ namespace SshTransport
 		}
 
 		/// <summary>The last batch of INSERT, UPDATE or DELETE (sys_identity): the provider keeps none.</summary>
-		public TransactionBatch ss() { return null; }
+		public TransactionBatch GetLastBatch() { return null; }
 
-		public ExecutionInfoReader j() { return new ExecutionInfoReader(); }
+		public ExecutionInfoReader GetExecutionInfo() { return new ExecutionInfoReader(); }
 
 		/// <summary>The handle the replication status is read under.</summary>
-		public object nm() { return settingValue; }
+		public object GetReplicationHandle() { return settingValue; }
 	}
 
 	/// <summary>How tables are listed: p catalogs and schemas expanded, g a row limit, K sorted by name.</summary>
