@@ -788,18 +788,18 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		bool check = !SecurityHelpers.HasLikeWildcard(this.schemaNamePattern, null) || this.schemaNamePattern == null;
 		if (!check)
 		{
-			tables.G(5, this.schemaNamePattern, "SchemaName");
+			tables.FilterLike(5, this.schemaNamePattern, "SchemaName");
 		}
 		check = !SecurityHelpers.HasLikeWildcard(this.tableNamePattern, null) || this.tableNamePattern == null;
 		if (!check)
 		{
-			tables.G(5, this.tableNamePattern, "TableName");
+			tables.FilterLike(5, this.tableNamePattern, "TableName");
 		}
 		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
-		for (int index = 0; index < tables.f(); index++)
+		for (int index = 0; index < tables.GetCount(); index++)
 		{
 			MetadataRow row = RowFactory.Create();
-			TableInfo info = tables.D(index);
+			TableInfo info = tables.GetAt(index);
 			row.SetValue("CatalogName", info.GetCatalogName());
 			row.SetValue("SchemaName", info.GetSchemaName());
 			row.SetValue("TableName", info.GetTableName());
@@ -841,10 +841,10 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
 		if (batch != null)
 		{
-			string keyColumn = FirstKeyColumnName(batch.U(), (IDataConnection)this.connection);
-			ParameterCollection<MetadataRow> results = batch.V();
-			string batchId = batch.H();
-			SqlParser batchQuery = batch.f();
+			string keyColumn = FirstKeyColumnName(batch.GetTable(), (IDataConnection)this.connection);
+			ParameterCollection<MetadataRow> results = batch.GetResults();
+			string batchId = batch.GetBatchId();
+			SqlParser batchQuery = batch.GetQuery();
 			string operation = "UNKNOWN";
 			bool check = batchQuery != null;
 			if (check)
@@ -932,7 +932,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				ColumnInfoSet metadata;
 				try
 				{
-					resultSet = reader.K("LastResultInfo");
+					resultSet = reader.GetResult("LastResultInfo");
 					metadata = new ColumnInfoSet(resultSet.GetMetadata());
 				}
 				catch (System.Exception)
@@ -1010,17 +1010,17 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		bool check = !SecurityHelpers.HasLikeWildcard(this.schemaNamePattern, null) || this.schemaNamePattern == null;
 		if (!check)
 		{
-			indexes.G(5, this.schemaNamePattern, "SchemaName");
+			indexes.FilterLike(5, this.schemaNamePattern, "SchemaName");
 		}
 		check = !SecurityHelpers.HasLikeWildcard(this.tableNamePattern, null) || this.tableNamePattern == null;
 		if (!check)
 		{
-			indexes.G(5, this.tableNamePattern, "TableName");
+			indexes.FilterLike(5, this.tableNamePattern, "TableName");
 		}
-		for (int index = 0; index < indexes.f(); index++)
+		for (int index = 0; index < indexes.GetCount(); index++)
 		{
 			MetadataRow row = RowFactory.Create();
-			IndexInfo info = indexes.n(index);
+			IndexInfo info = indexes.GetAt(index);
 			row.SetValue("CatalogName", info.GetCatalogName());
 			row.SetValue("SchemaName", info.GetSchemaName());
 			row.SetValue("TableName", info.GetTableName());
@@ -1058,18 +1058,18 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		bool check = !SecurityHelpers.HasLikeWildcard(this.schemaNamePattern, null) || this.schemaNamePattern == null;
 		if (!check)
 		{
-			views.G(5, this.schemaNamePattern, "SchemaName");
+			views.FilterLike(5, this.schemaNamePattern, "SchemaName");
 		}
 		check = !SecurityHelpers.HasLikeWildcard(this.tableNamePattern, null) || this.tableNamePattern == null;
 		if (!check)
 		{
-			views.G(5, this.tableNamePattern, "TableName");
+			views.FilterLike(5, this.tableNamePattern, "TableName");
 		}
 		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
-		for (int index = 0; index < views.f(); index++)
+		for (int index = 0; index < views.GetCount(); index++)
 		{
 			MetadataRow row = RowFactory.Create();
-			TableInfo info = views.D(index);
+			TableInfo info = views.GetAt(index);
 			row.SetValue("CatalogName", info.GetCatalogName());
 			row.SetValue("SchemaName", info.GetSchemaName());
 			row.SetValue("TableName", info.GetTableName());
@@ -1124,28 +1124,28 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		bool check = !SecurityHelpers.HasLikeWildcard(this.schemaNamePattern, null) || this.schemaNamePattern == null;
 		if (!check)
 		{
-			tables.G(5, this.schemaNamePattern, "SchemaName");
+			tables.FilterLike(5, this.schemaNamePattern, "SchemaName");
 		}
 		check = !SecurityHelpers.HasLikeWildcard(this.tableNamePattern, null) || this.tableNamePattern == null;
 		if (!check)
 		{
-			tables.G(5, this.tableNamePattern, "TableName");
+			tables.FilterLike(5, this.tableNamePattern, "TableName");
 		}
 		// Sorting follows the SortTables option, which defaults to true.
 		check = !connection.GetConfigAsBoolean(DbOptions.SortTables, true);
 		if (!check)
 		{
-			tables.U();
+			tables.SortByName();
 		}
 		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
-		for (int index = 0; index < tables.f(); index++)
+		for (int index = 0; index < tables.GetCount(); index++)
 		{
 			// Values are added by position, so their order must match tablesViewsColumns exactly:
 			// the six fixed columns, then one slot per customized sys_tables column, then one per
 			// customized sys_views column. For example, two table extras and one view extra give
 			// nine values per row.
 			ObjectList2 values = new ObjectList2(tablesViewsColumnIndex.GetCount());
-			TableInfo info = tables.D(index);
+			TableInfo info = tables.GetAt(index);
 			values.Add(info.GetCatalogName());
 			values.Add(info.GetSchemaName());
 			values.Add(info.GetTableName());
@@ -1532,21 +1532,21 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		ProcedureSet procedures = connection.ListProcedures(catalog, schema, procedureName, false);
 		bool check = !SecurityHelpers.HasLikeWildcard(this.schemaNamePattern, null) || this.schemaNamePattern == null;
 		if (!check) {
-			procedures.G(5, this.schemaNamePattern, "SchemaName");
+			procedures.FilterLike(5, this.schemaNamePattern, "SchemaName");
 		}
 		check = !SecurityHelpers.HasLikeWildcard(this.procedureNamePattern, null) || this.procedureNamePattern == null;
 		if (!check) {
-			procedures.G(5, this.procedureNamePattern, "ProcedureName");
+			procedures.FilterLike(5, this.procedureNamePattern, "ProcedureName");
 		}
 		// ProcedureType is only applied as a filter when it is non-empty.
 		check = !SecurityHelpers.IsNullOrEmpty(procedureType);
 		if (check) {
-			procedures.G(5, procedureType, "ProcedureType");
+			procedures.FilterLike(5, procedureType, "ProcedureType");
 		}
 		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
-		for (int index = 0; index < procedures.f(); index++) {
+		for (int index = 0; index < procedures.GetCount(); index++) {
 			MetadataRow row = RowFactory.Create();
-			SpInfo info = procedures.m(index);
+			SpInfo info = procedures.GetAt(index);
 			row.SetValue("CatalogName", info.GetCatalogName());
 			row.SetValue("SchemaName", info.GetSchemaName());
 			row.SetValue("ProcedureName", info.GetProcedureName());
@@ -1563,24 +1563,24 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		ParameterCollection procedureParameters = connection.ListProcedureParameters(catalog, schema, procedureName);
 		bool check = !SecurityHelpers.HasLikeWildcard(this.schemaNamePattern, null) || this.schemaNamePattern == null;
 		if (!check) {
-			procedureParameters.G(5, this.schemaNamePattern, "SchemaName");
+			procedureParameters.FilterLike(5, this.schemaNamePattern, "SchemaName");
 		}
 		check = !SecurityHelpers.HasLikeWildcard(this.procedureNamePattern, null) || this.procedureNamePattern == null;
 		if (!check) {
-			procedureParameters.G(5, this.procedureNamePattern, "ProcedureName");
+			procedureParameters.FilterLike(5, this.procedureNamePattern, "ProcedureName");
 		}
 		check = !SecurityHelpers.HasLikeWildcard(this.columnNamePattern, null) || this.columnNamePattern == null;
 		if (!check) {
-			procedureParameters.G(5, this.columnNamePattern, "ColumnName");
+			procedureParameters.FilterLike(5, this.columnNamePattern, "ColumnName");
 		}
 		check = !SecurityHelpers.IsNullOrEmpty(parameterName);
 		if (check) {
-			procedureParameters.G(5, parameterName, "ColumnName");
+			procedureParameters.FilterLike(5, parameterName, "ColumnName");
 		}
 		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
-		for (int index = 0; index < procedureParameters.f(); index++) {
+		for (int index = 0; index < procedureParameters.GetCount(); index++) {
 			MetadataRow row = RowFactory.Create();
-			SpParameterInfo info = procedureParameters.n(index);
+			SpParameterInfo info = procedureParameters.GetAt(index);
 			row.SetValue("CatalogName", info.GetCatalogName());
 			row.SetValue("SchemaName", info.GetSchemaName());
 			row.SetValue("ProcedureName", info.GetProcedureName());
@@ -1607,7 +1607,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	private ParameterCollection<MetadataRow> GetQueryStats(string connectionId, string id)
 	{
 		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
-		QueryStatEntry[] stats = QueryStatSource.f(connectionId, id);
+		QueryStatEntry[] stats = QueryStatSource.GetEntries(connectionId, id);
 		for (int index = 0; index < stats.Length; index++)
 		{
 			QueryStatEntry entry = stats[index];
@@ -1629,7 +1629,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		{
 			replicate = SqlParser.Parse(query).GetReplicate();
 		}
-		ReplicateStatus status = ReplicateStatus.H(this.connection, this.connection.GetReplicationHandle());
+		ReplicateStatus status = ReplicateStatus.Read(this.connection, this.connection.GetReplicationHandle());
 		status.O(replicate);
 		while (status.w())
 		{

@@ -58,7 +58,7 @@ namespace SshTransport
 				if (types != null && types.Length > 0 && Array.FindIndex(types, delegate(string type) { return PathHelpers.EqualsIgnoreCase(type, info.GetTableType()); }) < 0) continue;
 				tables.Add(info);
 			}
-			if (options != null && options.K) tables.U();
+			if (options != null && options.K) tables.SortByName();
 			return tables;
 		}
 
@@ -159,47 +159,47 @@ namespace SshTransport
 		}
 	}
 
-	/// <summary>Tables of a metadata list: f counts, D gives one, U sorts by name, G filters.</summary>
+	/// <summary>Tables of a metadata list.</summary>
 	internal sealed class TableSet : List<TableInfo>
 	{
 		public TableSet() { }
 		public TableSet(TableInfo[] items) { if (items != null) AddRange(items); }
 
-		public int f() { return Count; }
-		public TableInfo D(int index) { return this[index]; }
-		public void U() { Sort(delegate(TableInfo a, TableInfo b) { return string.Compare(a.GetTableName(), b.GetTableName(), StringComparison.OrdinalIgnoreCase); }); }
-		public void G(int kind, string pattern, string field) { LikeFilter.Apply(this, pattern, delegate(TableInfo t) { return field == "SchemaName" ? t.GetSchemaName() : t.GetTableName(); }); }
+		public int GetCount() { return Count; }
+		public TableInfo GetAt(int index) { return this[index]; }
+		public void SortByName() { Sort(delegate(TableInfo a, TableInfo b) { return string.Compare(a.GetTableName(), b.GetTableName(), StringComparison.OrdinalIgnoreCase); }); }
+		public void FilterLike(int kind, string pattern, string field) { LikeFilter.Apply(this, pattern, delegate(TableInfo t) { return field == "SchemaName" ? t.GetSchemaName() : t.GetTableName(); }); }
 	}
 
-	/// <summary>Indexes of a metadata list: f counts, n gives one, G filters.</summary>
+	/// <summary>Indexes of a metadata list.</summary>
 	internal sealed class IndexInfoSet : List<IndexInfo>
 	{
 		public IndexInfoSet(IndexInfo[] items) { if (items != null) AddRange(items); }
 
-		public int f() { return Count; }
-		public IndexInfo n(int index) { return this[index]; }
-		public void G(int kind, string pattern, string field) { LikeFilter.Apply(this, pattern, delegate(IndexInfo i) { return field == "SchemaName" ? i.GetSchemaName() : i.GetTableName(); }); }
+		public int GetCount() { return Count; }
+		public IndexInfo GetAt(int index) { return this[index]; }
+		public void FilterLike(int kind, string pattern, string field) { LikeFilter.Apply(this, pattern, delegate(IndexInfo i) { return field == "SchemaName" ? i.GetSchemaName() : i.GetTableName(); }); }
 	}
 
-	/// <summary>Procedures of a metadata list: f counts, m gives one, G filters.</summary>
+	/// <summary>Procedures of a metadata list.</summary>
 	internal sealed class ProcedureSet : List<SpInfo>
 	{
 		public ProcedureSet(SpInfo[] items) { if (items != null) AddRange(items); }
 
-		public int f() { return Count; }
-		public SpInfo m(int index) { return this[index]; }
-		public void G(int kind, string pattern, string field) { LikeFilter.Apply(this, pattern, delegate(SpInfo p) { return field == "SchemaName" ? p.GetSchemaName() : field == "ProcedureType" ? p.GetProcedureType() : p.GetProcedureName(); }); }
+		public int GetCount() { return Count; }
+		public SpInfo GetAt(int index) { return this[index]; }
+		public void FilterLike(int kind, string pattern, string field) { LikeFilter.Apply(this, pattern, delegate(SpInfo p) { return field == "SchemaName" ? p.GetSchemaName() : field == "ProcedureType" ? p.GetProcedureType() : p.GetProcedureName(); }); }
 	}
 
-	/// <summary>The procedure parameters of a metadata list: f counts, n gives one, G filters.</summary>
+	/// <summary>The procedure parameters of a metadata list.</summary>
 	internal sealed partial class ParameterCollection
 	{
-		public int f() { return Count; }
-		public SpParameterInfo n(int index) { return this[index]; }
-		public void G(int kind, string pattern, string field) { LikeFilter.Apply(this, pattern, delegate(SpParameterInfo p) { return field == "SchemaName" ? p.GetSchemaName() : field == "ProcedureName" ? p.GetProcedureName() : p.GetParameterName(); }); }
+		public int GetCount() { return Count; }
+		public SpParameterInfo GetAt(int index) { return this[index]; }
+		public void FilterLike(int kind, string pattern, string field) { LikeFilter.Apply(this, pattern, delegate(SpParameterInfo p) { return field == "SchemaName" ? p.GetSchemaName() : field == "ProcedureName" ? p.GetProcedureName() : p.GetParameterName(); }); }
 	}
 
-	/// <summary>The last batch of a connection (sys_identity): U its table, V its result rows, H its id, f its statement.</summary>
+	/// <summary>The last batch of a connection (sys_identity): its table, its result rows, its id, its statement.</summary>
 	internal sealed class TransactionBatch
 	{
 		private readonly SqlTable table;
@@ -215,16 +215,16 @@ namespace SshTransport
 			this.query = query;
 		}
 
-		public SqlTable U() { return table; }
-		public ParameterCollection<MetadataRow> V() { return results; }
-		public string H() { return batchId; }
-		public SqlParser f() { return query; }
+		public SqlTable GetTable() { return table; }
+		public ParameterCollection<MetadataRow> GetResults() { return results; }
+		public string GetBatchId() { return batchId; }
+		public SqlParser GetQuery() { return query; }
 	}
 
-	/// <summary>Results the connection kept of its last run (K by name): the provider keeps none.</summary>
+	/// <summary>Results the connection kept of its last run (by name): the provider keeps none.</summary>
 	internal sealed class ExecutionInfoReader
 	{
-		public IResultSet K(string name) { throw new InvalidOperationException("The connection keeps no " + name + "."); }
+		public IResultSet GetResult(string name) { throw new InvalidOperationException("The connection keeps no " + name + "."); }
 	}
 
 	/// <summary>A query a connection runs or ran (sys_querystats): O id, u connection, bci SQL, bcj running, D start, I affected rows.</summary>
@@ -241,7 +241,7 @@ namespace SshTransport
 	/// <summary>The queries connections run (sys_querystats): the provider keeps no statistics of its queries, so there is none to report.</summary>
 	internal static class QueryStatSource
 	{
-		public static QueryStatEntry[] f(string connectionId, string id) { return new QueryStatEntry[0]; }
+		public static QueryStatEntry[] GetEntries(string connectionId, string id) { return new QueryStatEntry[0]; }
 	}
 
 	/// <summary>The REPLICATE jobs of a connection (sys_syncstatus): the provider runs no replication, so there is no job to report.</summary>
@@ -249,7 +249,7 @@ namespace SshTransport
 	{
 		private ReplicateStatus() { }
 
-		public static ReplicateStatus H(DataConnectionHandle connection, object handle) { return new ReplicateStatus(); }
+		public static ReplicateStatus Read(DataConnectionHandle connection, object handle) { return new ReplicateStatus(); }
 		public void O(SqlReplicateStatement replicate) { }
 		public bool w() { return false; }
 		public string j() { return null; }
