@@ -1730,12 +1730,12 @@ namespace SshTransport
 
 				ForeignKeyInfo keyInfo = new ForeignKeyInfo(pkName, pkTabCat, pkTabName, pkColName, fkName, fkTabCat, 
 				fkTabName, fkColName, pkConstraintName, fkConstraintName, fkDeferrability);
-				keyLinkedList.f(keyInfo);
+				keyLinkedList.Add(keyInfo);
 			}
 
 			resultSet.Close();
 
-			return keyLinkedList.X();
+			return keyLinkedList.ToArray();
 		}
 	}
 }

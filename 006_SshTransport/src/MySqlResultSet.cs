@@ -1053,7 +1053,7 @@ namespace SshTransport
       {
         EnsureParameterInfos();
 
-        return parameterInfos.X();
+        return parameterInfos.ToArray();
       }
       else
       {
@@ -1067,7 +1067,7 @@ namespace SshTransport
       {
         EnsureParameterInfos();
 
-        int idx = parameterInfos.S(name);
+        int idx = parameterInfos.IndexOf(name);
 
         if ( idx > -1 )
         {
@@ -1117,7 +1117,7 @@ namespace SshTransport
           {
             ColumnInfo col = columnInfos[i];
 
-            parameterInfos.f(
+            parameterInfos.Add(
               new SpParameterInfo(
                   i, "", null, null, null, col.GetColumnName(), 4,
                   col.GetDataType(), col.GetColumnSize(), col.GetPrecision(), col.GetScale(),

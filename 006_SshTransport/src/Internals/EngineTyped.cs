@@ -6,15 +6,13 @@ using EvdeFen.Sql;
 namespace SshTransport
 {
 	/// <summary>
-	/// The output parameters of a procedure result: f adds one, S finds one by name (-1 when
-	/// missing), X gives them as an array.
+	/// The output parameters of a procedure result: IndexOf finds one by name (-1 when
+	/// missing).
 	/// </summary>
 	internal sealed partial class ParameterCollection : List<SpParameterInfo>
 	{
-		public void f(SpParameterInfo parameter) { Add(parameter); }
-		public SpParameterInfo[] X() { return ToArray(); }
 
-		public int S(string name)
+		public int IndexOf(string name)
 		{
 			for (int i = 0; i < Count; i++)
 			{
@@ -24,11 +22,9 @@ namespace SshTransport
 		}
 	}
 
-	/// <summary>The foreign keys read for a table: f adds one, X gives them as an array.</summary>
+	/// <summary>The foreign keys read for a table.</summary>
 	internal sealed class ForeignKeyCollector : List<ForeignKeyInfo>
 	{
-		public void f(ForeignKeyInfo key) { Add(key); }
-		public ForeignKeyInfo[] X() { return ToArray(); }
 	}
 
 	/// <summary>
