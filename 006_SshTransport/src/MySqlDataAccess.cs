@@ -43,7 +43,7 @@ namespace SshTransport
 			{
 				QueryContext ms = new QueryContext("SELECT @@session.autocommit", 1, this.connection);
 
-				MySqlResultSet dr = ms.c();
+				MySqlResultSet dr = ms.ExecuteQuery();
 				if (dr.Next())
 				{
 					// The session variable is read as an integer; 1 means autocommit is on, and no
@@ -68,7 +68,7 @@ namespace SshTransport
 			try 
 			{
 				QueryContext ms = new QueryContext("SET autocommit=" + (newValue ? "1" : "0"), 1, this.connection);
-				ms.S();
+				ms.ExecuteUpdate();
 			} 
 			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 		}
@@ -84,7 +84,7 @@ namespace SshTransport
 			try
 			{
 				QueryContext ms = new QueryContext("BEGIN", 1, this.connection);
-				ms.S();
+				ms.ExecuteUpdate();
 			}
 			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 		}
@@ -99,7 +99,7 @@ namespace SshTransport
 			try
 			{
 				QueryContext ms = new QueryContext("COMMIT", 1, this.connection);
-				ms.S();
+				ms.ExecuteUpdate();
 			}
 			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 		}
@@ -114,7 +114,7 @@ namespace SshTransport
 			try
 			{
 				QueryContext ms = new QueryContext("ROLLBACK", 1, this.connection);
-				ms.S();
+				ms.ExecuteUpdate();
 			}
 			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 		}
@@ -163,7 +163,7 @@ namespace SshTransport
 			try 
 			{
 				QueryContext ms = new QueryContext("SET SESSION TRANSACTION ISOLATION LEVEL " + level, 1, this.connection);
-				ms.S();
+				ms.ExecuteUpdate();
 			} 
 			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
 		}
@@ -250,7 +250,7 @@ namespace SshTransport
 			QueryContext ms = new QueryContext(buffer.ToString(), 1, this.connection);
 			try 
 			{
-				MySqlResultSet dr = ms.c();
+				MySqlResultSet dr = ms.ExecuteQuery();
 				ParameterCollection<TableInfo> tableInfo = new ParameterCollection<TableInfo>();
 
 				String dbName;
@@ -312,7 +312,7 @@ namespace SshTransport
 			QueryContext ms = new QueryContext(buffer.ToString(), 1, this.connection);
 			try 
 			{
-				MySqlResultSet dr = ms.c();
+				MySqlResultSet dr = ms.ExecuteQuery();
 				ParameterCollection<TableInfo> tableInfo = new ParameterCollection<TableInfo>();
 
 				String dbName;
@@ -402,7 +402,7 @@ namespace SshTransport
 			MySqlResultSet dr = null;
 			try 
 			{              
-			    dr = ms.c();  
+			    dr = ms.ExecuteQuery();  
 			  
 			    ParameterCollection<ColumnInfo> columnInfo = new ParameterCollection<ColumnInfo>();
 			    int pos = 0;   
@@ -693,7 +693,7 @@ namespace SshTransport
 			QueryContext ms = new QueryContext(buffer.ToString(), 1, this.connection);
 			try 
 			{
-				dr = ms.c();
+				dr = ms.ExecuteQuery();
 				String catalogN;
 				String schemaN;
 				String tableName;
@@ -788,7 +788,7 @@ namespace SshTransport
 			QueryContext ms = new QueryContext(buffer.ToString(), 1, this.connection);
 			try
 			{
-				MySqlResultSet dr = ms.c();
+				MySqlResultSet dr = ms.ExecuteQuery();
 				ParameterCollection<SpInfo> spInfo = new ParameterCollection<SpInfo>();
 					
 				String spSchemaOrCatalog;
@@ -941,7 +941,7 @@ namespace SshTransport
 				try
 				{
 					QueryContext ms = new QueryContext(sql, 1, this.connection);
-					resultSet = ms.y();
+					resultSet = ms.Prepare();
 				}
 				catch (SerializationException e) { throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e)); }
 			}
@@ -1033,7 +1033,7 @@ namespace SshTransport
 					StatementType type = query.GetQuery().GetStatementType();
 					if (type == StatementType.INSERT)
 					{
-						MySqlResultSet dr = ms.c();
+						MySqlResultSet dr = ms.ExecuteQuery();
 						
 						int affectedRows = dr.GetRowsAffected();
 						String lastInsertId = null;
@@ -1055,15 +1055,15 @@ namespace SshTransport
 					}
 					else if ((type == StatementType.UPDATE) || (type == StatementType.DELETE) || IsSetupStatement(query))
 					{
-						int affectedRows = ms.S();
+						int affectedRows = ms.ExecuteUpdate();
 						return new MySqlResultSchema(affectedRows);
 					}
 					else 
 					{
 						// Other statement types are executed as readers, after the statement type
 						// is passed to the context.
-						ms.m(type);
-						return ms.c();
+						ms.SetStatementType(type);
+						return ms.ExecuteQuery();
 					}
 				}
 				else if (query.GetQuery().IsStoredProcedure() && query.GetQuery().GetStatement() != null)
@@ -1084,7 +1084,7 @@ namespace SshTransport
 					}
 	
 					this.BindProcedureParameters(ms, parameterInfos, parameters);
-					return ms.c();
+					return ms.ExecuteQuery();
 				}
 				else
 				{
@@ -1102,7 +1102,7 @@ namespace SshTransport
 					}
 	
 					this.BindProcedureParameters(ms, parameterInfos, parameters);
-					return ms.c();
+					return ms.ExecuteQuery();
 				}
 			} 
 			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
@@ -1198,7 +1198,7 @@ namespace SshTransport
 			// statement carries several parameter sets. The same SQL separated by a different
 			// statement gets a new entry.
 			ResponseReader record = (this.batchEntries.GetCount() > 0) ? this.batchEntries.GetAt(this.batchEntries.GetCount() - 1) : null;
-			SqlParser lastParser = (record == null) ? null : record.A();
+			SqlParser lastParser = (record == null) ? null : record.GetParser();
 
 			if (lastParser == null || !SecurityHelpers.MatchesWildcard(lastParser.GetOriginal(), parser.GetOriginal()))
 			{
@@ -1215,7 +1215,7 @@ namespace SshTransport
 				this.batchEntries.Add(record);
 			}
 
-			record.V(parameters);
+			record.AddParameterSet(parameters);
 			// The batch count counts parameter sets, not entries, so it can exceed the number of
 			// entries.
 			this.batchCount++;
@@ -1254,9 +1254,9 @@ namespace SshTransport
 			{
 				foreach(ResponseReader batch in this.batchEntries)
 				{
-					QueryContext statement = batch.r();
-					statement.l();
-					statement.O(batch);
+					QueryContext statement = batch.GetStatement();
+					statement.ClearParameters();
+					statement.ExecuteBatch(batch);
 				}
 			} 
 			catch(SerializationException e) {throw new SerializationException("DataContext", CryptoWrapException.GetMessage(e));}
@@ -1269,11 +1269,11 @@ namespace SshTransport
 			for (int batchIndex = 0 ; batchIndex < this.batchEntries.GetCount() ; batchIndex++)
 			{
 				record = this.batchEntries.GetAt(batchIndex);
-				for (int i = 0 ; i < record.O() ; i++)
+				for (int i = 0 ; i < record.GetParameterSetCount() ; i++)
 				{
-					result[idx + i] = record.P(i);
+					result[idx + i] = record.GetUpdateCount(i);
 				}
-				idx += record.O();
+				idx += record.GetParameterSetCount();
 			}
 
 			return result;
@@ -1297,11 +1297,11 @@ namespace SshTransport
 				int num = index;
 				while (i < this.batchEntries.GetCount())
 				{
-					if (num < this.batchEntries.GetAt(i).O())
+					if (num < this.batchEntries.GetAt(i).GetParameterSetCount())
 					{
-						return this.batchEntries.GetAt(i).P(num);
+						return this.batchEntries.GetAt(i).GetUpdateCount(num);
 					}
-					num -= this.batchEntries.GetAt(i).O();
+					num -= this.batchEntries.GetAt(i).GetParameterSetCount();
 					i++;
 				}
 			}
@@ -1327,11 +1327,11 @@ namespace SshTransport
 				int item = index;
 				while (i < this.batchEntries.GetCount())
 				{
-					if (item < this.batchEntries.GetAt(i).O())
+					if (item < this.batchEntries.GetAt(i).GetParameterSetCount())
 					{
-						return this.batchEntries.GetAt(i).l(item);
+						return this.batchEntries.GetAt(i).GetError(item);
 					}
-					item -= this.batchEntries.GetAt(i).O();
+					item -= this.batchEntries.GetAt(i).GetParameterSetCount();
 					i++;
 				}
 			}
@@ -1368,7 +1368,7 @@ namespace SshTransport
 
 			try 
 			{
-				MySqlResultSet dr = ms.c();
+				MySqlResultSet dr = ms.ExecuteQuery();
 				ParameterCollection<String> catalogNames = new ParameterCollection<String>(); 
 						
 				String d;
@@ -1458,7 +1458,7 @@ namespace SshTransport
 					// Return-value parameters are only registered by name and carry no value.
 					if (p.GetDirection() == QueryParameter.RETURN_VALUE)
 					{
-						ms.q(p.GetName());
+						ms.AddOutputParameter(p.GetName());
 					}
 					else
 					{
@@ -1505,7 +1505,7 @@ namespace SshTransport
 							}
 						}
 
-						ms.O(p.GetName(), fieldType, sa);
+						ms.BindParameter(p.GetName(), fieldType, sa);
 					}
 				}
 			}
@@ -1534,7 +1534,7 @@ namespace SshTransport
 					// value is bound.
 					if (info.GetDirection() == 2)
 					{
-						ms.q(info.GetName());
+						ms.AddOutputParameter(info.GetName());
 					}
 					else
 					{
@@ -1571,7 +1571,7 @@ namespace SshTransport
 
 						// An INOUT parameter (direction 3) keeps its direction, so the call passes its
 						// value in and reads it back.
-						ms.O(info.GetName(), fieldType, val, info.GetDirection());
+						ms.BindParameter(info.GetName(), fieldType, val, info.GetDirection());
 					}
 				}
 			}
@@ -1710,7 +1710,7 @@ namespace SshTransport
 			// the matching filter always true.
 			String schemaName = ProtocolHelper.IsEnabled ? schema : catalog;
 			QueryContext statement = new QueryContext(SecurityHelpers.FormatTemplate(query, new String[] { (schemaName == null ? "NULL" : "'" + EscapeLiteral(schemaName) + "'"), (table == null ? "NULL" : "'" + EscapeLiteral(table) + "'") }), 1, this.connection);
-			MySqlResultSet resultSet = statement.c();
+			MySqlResultSet resultSet = statement.ExecuteQuery();
 					
 			while (resultSet.Next())
 			{

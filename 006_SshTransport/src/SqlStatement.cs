@@ -120,9 +120,9 @@ namespace SshTransport
 
 		public void ReadResponses(ResponseReader request)
 		{
-			int numResults = request.O();
+			int numResults = request.GetParameterSetCount();
 
-			BinaryWriterBase anyPacket = request.l();
+			BinaryWriterBase anyPacket = request.GetPackets();
 			MySqlMessenger packetLayer = connection.GetMessenger();
 			ResponsePackets buffer = packetLayer.SendRequest(anyPacket.ToArray(), true);
 
@@ -153,7 +153,7 @@ namespace SshTransport
 					exception = new SerializationException("Statement", error.GetMessage());
 				}
 
-				request.K(updateCount, exception);
+				request.AddResult(updateCount, exception);
 			}
 		}
 

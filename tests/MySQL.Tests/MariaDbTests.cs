@@ -44,12 +44,12 @@ namespace MySQL.Tests
         public MariaDbTests()
         {
             connection = Open(Password);
-            new QueryContext("CREATE TABLE " + table + " (id INT AUTO_INCREMENT PRIMARY KEY, name VARCHAR(50), qty INT)", 1, connection).S();
+            new QueryContext("CREATE TABLE " + table + " (id INT AUTO_INCREMENT PRIMARY KEY, name VARCHAR(50), qty INT)", 1, connection).ExecuteUpdate();
         }
 
         public void Dispose()
         {
-            new QueryContext("DROP TABLE " + table, 1, connection).S();
+            new QueryContext("DROP TABLE " + table, 1, connection).ExecuteUpdate();
             connection.Close();
         }
 
@@ -69,9 +69,9 @@ namespace MySQL.Tests
             QueryContext statement = new QueryContext(sql, 1, connection);
             for (int i = 0; i < nameValues.Length; i += 2)
             {
-                statement.O(nameValues[i], FieldType.UNDEFINED, nameValues[i + 1]);
+                statement.BindParameter(nameValues[i], FieldType.UNDEFINED, nameValues[i + 1]);
             }
-            return statement.S();
+            return statement.ExecuteUpdate();
         }
 
         private List<string> Column(string sql, int column, params string[] nameValues)
@@ -79,9 +79,9 @@ namespace MySQL.Tests
             QueryContext statement = new QueryContext(sql, 1, connection);
             for (int i = 0; i < nameValues.Length; i += 2)
             {
-                statement.O(nameValues[i], FieldType.UNDEFINED, nameValues[i + 1]);
+                statement.BindParameter(nameValues[i], FieldType.UNDEFINED, nameValues[i + 1]);
             }
-            MySqlResultSet rows = statement.c();
+            MySqlResultSet rows = statement.ExecuteQuery();
             List<string> values = new List<string>();
             while (rows.Next())
             {
@@ -123,7 +123,7 @@ namespace MySQL.Tests
         public void TwoSelectsSentTogetherGiveBothResults()
         {
             // The end-of-rows packet of the first result says that another result follows.
-            MySqlResultSet rows = new QueryContext("SELECT 'a'; SELECT 'b'", 1, connection).c();
+            MySqlResultSet rows = new QueryContext("SELECT 'a'; SELECT 'b'", 1, connection).ExecuteQuery();
             Assert.True(rows.Next());
             Assert.Equal("a", (string)rows.GetValue(0, FieldType.String));
             Assert.True(rows.NextResult());
@@ -155,7 +155,7 @@ namespace MySQL.Tests
             MySqlClientConnection baltic = Open(Password, "characterset", "cp1257");
             try
             {
-                MySqlResultSet rows = new QueryContext("SELECT CONVERT(0xE0EFFE USING cp1257)", 1, baltic).c();
+                MySqlResultSet rows = new QueryContext("SELECT CONVERT(0xE0EFFE USING cp1257)", 1, baltic).ExecuteQuery();
                 Assert.True(rows.Next());
                 Assert.Equal("\u0105\u013c\u017e", (string)rows.GetValue(0, FieldType.String));
                 rows.Close();
@@ -174,7 +174,7 @@ namespace MySQL.Tests
             try
             {
                 QueryContext statement = new QueryContext("SHOW SESSION STATUS LIKE 'Ssl_cipher'", 1, secure);
-                MySqlResultSet rows = statement.c();
+                MySqlResultSet rows = statement.ExecuteQuery();
                 Assert.True(rows.Next());
                 Assert.False(string.IsNullOrEmpty((string)rows.GetValue(1, FieldType.String)));
                 rows.Close();
@@ -194,7 +194,7 @@ namespace MySQL.Tests
                 try
                 {
                     Assert.Equal(1, firewall.Connections);
-                    Assert.Equal(1, new QueryContext("INSERT INTO " + table + " (name, qty) VALUES ('via firewall', 1)", 1, tunnelled).S());
+                    Assert.Equal(1, new QueryContext("INSERT INTO " + table + " (name, qty) VALUES ('via firewall', 1)", 1, tunnelled).ExecuteUpdate());
                 }
                 finally
                 {
@@ -218,9 +218,9 @@ namespace MySQL.Tests
             try
             {
                 QueryContext insert = new QueryContext("INSERT INTO " + table + " (name, qty) VALUES (@name, 1)", 1, tunnelled);
-                insert.O("name", FieldType.UNDEFINED, "via ssh");
-                Assert.Equal(1, insert.S());
-                MySqlResultSet rows = new QueryContext("SELECT name FROM " + table, 1, tunnelled).c();
+                insert.BindParameter("name", FieldType.UNDEFINED, "via ssh");
+                Assert.Equal(1, insert.ExecuteUpdate());
+                MySqlResultSet rows = new QueryContext("SELECT name FROM " + table, 1, tunnelled).ExecuteQuery();
                 Assert.True(rows.Next());
                 Assert.Equal("via ssh", (string)rows.GetValue(0, FieldType.String));
                 rows.Close();
@@ -239,13 +239,13 @@ namespace MySQL.Tests
             try
             {
                 QueryContext upload = new QueryContext("SELECT LENGTH(@v)", 1, tunnelled);
-                upload.O("v", FieldType.UNDEFINED, new string('y', 3000000));
-                MySqlResultSet length = upload.c();
+                upload.BindParameter("v", FieldType.UNDEFINED, new string('y', 3000000));
+                MySqlResultSet length = upload.ExecuteQuery();
                 Assert.True(length.Next());
                 Assert.Equal("3000000", (string)length.GetValue(0, FieldType.String));
                 length.Close();
 
-                MySqlResultSet download = new QueryContext("SELECT REPEAT('x', 5000000)", 1, tunnelled).c();
+                MySqlResultSet download = new QueryContext("SELECT REPEAT('x', 5000000)", 1, tunnelled).ExecuteQuery();
                 Assert.True(download.Next());
                 Assert.Equal(5000000, ((string)download.GetValue(0, FieldType.String)).Length);
                 download.Close();
@@ -298,7 +298,7 @@ namespace MySQL.Tests
             tunnelled.ApplyConnectionSettings();
             try
             {
-                Assert.Equal(1, new QueryContext("INSERT INTO " + table + " (name, qty) VALUES ('via ssh key', 1)", 1, tunnelled).S());
+                Assert.Equal(1, new QueryContext("INSERT INTO " + table + " (name, qty) VALUES ('via ssh key', 1)", 1, tunnelled).ExecuteUpdate());
             }
             finally
             {

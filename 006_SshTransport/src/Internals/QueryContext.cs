@@ -4,10 +4,10 @@ namespace SshTransport
 {
 	/// <summary>
 	/// One statement run on a client connection: kind 1 is SQL text (SqlStatement), kind 4 a
-	/// stored-procedure call (CallStatement) whose text is the procedure name. O binds an input
-	/// value by name, q registers an output parameter, m records the statement type, c runs the
-	/// statement and returns its result, S runs it and returns the affected rows, y prepares it on
-	/// the server; l and O(batch) run it once per parameter set of a batch.
+	/// stored-procedure call (CallStatement) whose text is the procedure name. BindParameter binds an input
+	/// value by name, AddOutputParameter registers an output parameter, SetStatementType records the statement type, ExecuteQuery runs the
+	/// statement and returns its result, ExecuteUpdate runs it and returns the affected rows, Prepare prepares it on
+	/// the server; ClearParameters and ExecuteBatch run it once per parameter set of a batch.
 	/// </summary>
 	internal class QueryContext
 	{
@@ -24,29 +24,29 @@ namespace SshTransport
 			statement.Bind(connection.GetSession(), sql, connection.GetLoggerOrNull());
 		}
 
-		public void O(string name, int fieldType, string value)
+		public void BindParameter(string name, int fieldType, string value)
 		{
 			statement.AddParameter(1, fieldType, name, value);
 		}
 
 		/// <summary>Binds a value by name with the given direction (3 is input/output).</summary>
-		public void O(string name, int fieldType, string value, int kind)
+		public void BindParameter(string name, int fieldType, string value, int kind)
 		{
 			statement.AddParameter(kind, fieldType, name, value);
 		}
 
-		public void q(string name)
+		public void AddOutputParameter(string name)
 		{
 			statement.AddParameter(2, FieldType.UNDEFINED, name, null);
 		}
 
-		public void m(EvdeFen.Sql.StatementType type)
+		public void SetStatementType(EvdeFen.Sql.StatementType type)
 		{
 			statementType = type;
 		}
 
 		/// <summary>Clears the bound parameters before a batch is run.</summary>
-		public void l()
+		public void ClearParameters()
 		{
 			statement.ResetParameters();
 		}
@@ -55,10 +55,10 @@ namespace SshTransport
 		/// Sends the statement once per parameter set of the batch, in one write, and records each
 		/// reply's affected rows or error in the batch.
 		/// </summary>
-		public void O(ResponseReader batch)
+		public void ExecuteBatch(ResponseReader batch)
 		{
 			CharsetSettings charset = connection.GetSession().GetResultCharset();
-			for (int i = 0; i < batch.O(); i++)
+			for (int i = 0; i < batch.GetParameterSetCount(); i++)
 			{
 				statement.ResetParameters();
 				EvdeFen.Sql.QueryParameterCollection parameters = batch.Get(i);
@@ -71,12 +71,12 @@ namespace SshTransport
 				statement.ResolveSql(false);
 				PacketWriter writer = new PacketWriter();
 				ProtocolHelper.WriteQueryCommand(statement.EncodeIdentifiers(statement.resolvedText.GetText()), charset, writer);
-				batch.l().WriteBytes(writer.BuildPacket(0));
+				batch.GetPackets().WriteBytes(writer.BuildPacket(0));
 			}
 			statement.ReadResponses(batch);
 		}
 
-		public MySqlResultSet c()
+		public MySqlResultSet ExecuteQuery()
 		{
 			MySqlResultSet result = (kind == 4) ? new MySqlStoredProcResultSet(this, connection) : new MySqlResultSet(this, connection);
 			result.SetRawMode(connection.ShouldConvertZeroDates());
@@ -84,15 +84,15 @@ namespace SshTransport
 			return result;
 		}
 
-		public int S()
+		public int ExecuteUpdate()
 		{
-			MySqlResultSet result = c();
+			MySqlResultSet result = ExecuteQuery();
 			int count = result.GetRowsAffected();
 			result.Close();
 			return count;
 		}
 
-		public MySqlResultSet y()
+		public MySqlResultSet Prepare()
 		{
 			MySqlResultSet result = new MySqlResultSet(this, connection);
 			statement.Prepare(result);

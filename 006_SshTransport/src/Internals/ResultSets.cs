@@ -81,8 +81,8 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// One statement of a batch with its parameter sets (V adds one, O counts them), the packets
-	/// that run them (l) and, per set, the rows it touched (P) and its error (l(i)), recorded by K as
+	/// One statement of a batch with its parameter sets, the packets
+	/// that run them and, per set, the rows it touched and its error, recorded by AddResult as
 	/// the replies come in.
 	/// </summary>
 	internal sealed class ResponseReader
@@ -100,20 +100,20 @@ namespace SshTransport
 			this.parser = parser;
 		}
 
-		public SqlParser A() { return parser; }
-		public QueryContext r() { return statement; }
-		public void V(QueryParameterCollection parameters) { parameterSets.Add(parameters); }
-		public int O() { return parameterSets.Count; }
+		public SqlParser GetParser() { return parser; }
+		public QueryContext GetStatement() { return statement; }
+		public void AddParameterSet(QueryParameterCollection parameters) { parameterSets.Add(parameters); }
+		public int GetParameterSetCount() { return parameterSets.Count; }
 		public QueryParameterCollection Get(int index) { return parameterSets[index]; }
-		public BinaryWriterBase l() { return packets; }
+		public BinaryWriterBase GetPackets() { return packets; }
 
-		public void K(int updateCount, Exception error)
+		public void AddResult(int updateCount, Exception error)
 		{
 			counts.Add(updateCount);
 			errors.Add(error);
 		}
 
-		public int P(int index) { return index < counts.Count ? counts[index] : 0; }
-		public Exception l(int index) { return index < errors.Count ? errors[index] : null; }
+		public int GetUpdateCount(int index) { return index < counts.Count ? counts[index] : 0; }
+		public Exception GetError(int index) { return index < errors.Count ? errors[index] : null; }
 	}
 }
