@@ -76,14 +76,14 @@ namespace RssDataProvider
 
 
 			Handler = new DataPusher(p);
-			Handler.Rl(this);
-			Handler.RF(limit);
-			Handler.b(true);
-			Handler.V(false);
-			Handler.Rn(false);
-			Handler.E(true);
-			Handler.Rt(this.PathDelimiter[0]);
-			Handler.G(true);
+			Handler.SetReceiver(this);
+			Handler.SetPageSize(limit);
+			Handler.SetVectorItems(true);
+			Handler.SetSkipEmpty(false);
+			Handler.SetRepeatOrder(false);
+			Handler.SetTrimValues(true);
+			Handler.SetPathDelimiter(this.PathDelimiter[0]);
+			Handler.SetReadAttributes(true);
 
 
 			//set the query, if present
@@ -117,7 +117,7 @@ namespace RssDataProvider
 			}
 
 			bool indexparentchildren = StringUtil2.ToBoolean(p.Get("indexparentnodes"), true);
-			Handler.c(indexparentchildren);
+			Handler.SetIndexParents(indexparentchildren);
 
 			global::ItemList<string> subrepeatelements = new global::ItemList<string>();
 
@@ -126,9 +126,9 @@ namespace RssDataProvider
 				subrepeatelements.Add(p.GetAt("subrepeatelement", i));
 			}
 
-			Handler.s(subrepeatelements);
+			Handler.SetSubRepeatPaths(subrepeatelements);
 
-			Handler.T(query, repeatelements, StringUtil2.ToBoolean(p.Get("getallrepeatelementtags"), true));
+			Handler.SetPaths(query, repeatelements, StringUtil2.ToBoolean(p.Get("getallrepeatelementtags"), true));
 			ExecuteRequest(p);
 
 
@@ -138,7 +138,7 @@ namespace RssDataProvider
 			}
 
 
-			TypeMap<string, StringList<string>> keywords = Handler.G();
+			TypeMap<string, StringList<string>> keywords = Handler.GetElementMapValues();
 
 			if (keywords.ContainsKey("resultcodexpath"))
 			{

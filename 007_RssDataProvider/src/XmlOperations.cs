@@ -201,13 +201,13 @@ decodeContent=true;
 else
 decodeContent=false;
 Handler=new DataPusher(source);
-Handler.Rl(this);
-Handler.RF(i);
-Handler.b(StringUtil2.ToBoolean(source.Get("usevectoritems"),false));
-Handler.x(StringUtil2.IfEmpty(source.Get("pushprefix"),""));
-Handler.o(StringUtil2.ToBoolean(source.Get("outputprefix"),false));
-Handler.Rn(StringUtil2.ToBoolean(source.Get("pushrepeatelementorder"),false));
-Handler.Rb(StringUtil2.ToBoolean(source.Get("pushrowifmissingsubrepeat"),true));
+Handler.SetReceiver(this);
+Handler.SetPageSize(i);
+Handler.SetVectorItems(StringUtil2.ToBoolean(source.Get("usevectoritems"),false));
+Handler.SetPushPrefix(StringUtil2.IfEmpty(source.Get("pushprefix"),""));
+Handler.SetOutputPrefix(StringUtil2.ToBoolean(source.Get("outputprefix"),false));
+Handler.SetRepeatOrder(StringUtil2.ToBoolean(source.Get("pushrepeatelementorder"),false));
+Handler.SetRowIfMissingSubRepeat(StringUtil2.ToBoolean(source.Get("pushrowifmissingsubrepeat"),true));
 ColumnMap elementMap=new ColumnMap();
 if(source.Count("elementmappath")!=source.Count("elementmapname"))
 throw new CacheException("XMLGetOps","You must specify an elementmappath for each elementmapname, and vice versa.");
@@ -218,21 +218,21 @@ if(source.Count("elementarraymappath")!=source.Count("elementarraymapname"))
 throw new CacheException("XMLGetOps","You must specify an elementarraymappath for each elementarraymapname, and vice versa.");
 for(i=0;i<source.Count("elementarraymappath");i++)
 arrayMap.Put(source.GetAt("elementarraymappath",i),source.GetAt("elementarraymapname",i));
-Handler.RM(arrayMap);
+Handler.SetArrayMap(arrayMap);
 AggregateMap=new ColumnMap();
 if(source.Count("aggregatepath")!=source.Count("aggregatename"))
 throw new CacheException("XMLGetOps","You must specify an aggregatepath for each aggregatename, and vice versa.");
 for(i=0;i<source.Count("aggregatepath");i++)
 AggregateMap.Put(source.GetAt("aggregatepath",i),source.GetAt("aggregatename",i));
-Handler.RR(AggregateMap);
-Handler.RH(StringUtil2.IfEmpty(source.Get("aggregateformat"),DataPusher.F));
+Handler.SetAggregateMap(AggregateMap);
+Handler.SetAggregateFormat(StringUtil2.IfEmpty(source.Get("aggregateformat"),DataPusher.DefaultAggregateFormat));
 ColumnMap delimitedMap=new ColumnMap();
 if(source.Count("delimitedpath")!=source.Count("delimitedname"))
 throw new CacheException("XMLGetOps","You must specify a delimitedpath for each delimitedname, and vice versa.");
 for(i=0;i<source.Count("delimitedpath");i++)
 delimitedMap.Put(source.GetAt("delimitedpath",i),source.GetAt("delimitedname",i));
-Handler.RK(delimitedMap);
-Handler.RJ(StringUtil2.IfEmpty(source.Get("fielddelimiter"),","));
+Handler.SetDelimitedMap(delimitedMap);
+Handler.SetFieldDelimiter(StringUtil2.IfEmpty(source.Get("fielddelimiter"),","));
 SplitAggregates=new TypeMap<string,string>();
 if(source.Count("splitaggregatepath")!=source.Count("splitaggregatename"))
 throw new CacheException("XMLGetOps","You must specify a splitaggregatepath for each splitaggregatename, and vice versa.");
@@ -250,23 +250,23 @@ elementMap.Put(source.Get(""),"errormsgxpath");
 ItemList<string> repeatElements=new ItemList<string>();
 for(i=0;i<source.GetSettings().Count("repeatelement");i++)
 repeatElements.Add(source.GetAt("repeatelement",i));
-Handler.c(StringUtil2.ToBoolean(source.Get("indexparentnodes"),true));
+Handler.SetIndexParents(StringUtil2.ToBoolean(source.Get("indexparentnodes"),true));
 ItemList<string> subRepeatElements=new ItemList<string>();
 for(i=0;i<source.GetSettings().Count("subrepeatelement");i++)
 subRepeatElements.Add(source.GetAt("subrepeatelement",i));
-Handler.s(subRepeatElements);
+Handler.SetSubRepeatPaths(subRepeatElements);
 
-Handler.T(elementMap,repeatElements,StringUtil2.ToBoolean(source.Get("getallrepeatelementtags"),true));
+Handler.SetPaths(elementMap,repeatElements,StringUtil2.ToBoolean(source.Get("getallrepeatelementtags"),true));
 ExecuteRequest(source);
 if(LastError!=null)
 throw LastError;
-if(Handler.G().ContainsKey("resultcodexpath"))
+if(Handler.GetElementMapValues().ContainsKey("resultcodexpath"))
 {
-if(!Handler.G().Get("resultcodexpath").Get(0).ToLower().Equals(source.Get("resultsuccesscode").ToLower()))
-throw new CacheException("XMLGetOps",Handler.G().Get("").Get(0));
+if(!Handler.GetElementMapValues().Get("resultcodexpath").Get(0).ToLower().Equals(source.Get("resultsuccesscode").ToLower()))
+throw new CacheException("XMLGetOps",Handler.GetElementMapValues().Get("").Get(0));
 }
-else if(Handler.G().ContainsKey("errormsgxpath"))
-throw new CacheException("XMLGetOps",Handler.G().Get("").Get(0));
+else if(Handler.GetElementMapValues().ContainsKey("errormsgxpath"))
+throw new CacheException("XMLGetOps",Handler.GetElementMapValues().Get("").Get(0));
 }
 else
 this.ExecuteRequest(source);

@@ -12,7 +12,7 @@ namespace RssDataProvider
     internal class DataPusher
     {
         /// <summary>The default format of aggregate values: the element's XML.</summary>
-        public const string F = "XML";
+        public const string DefaultAggregateFormat = "XML";
 
         private readonly ConfigSource context;
         private readonly StringBuilder text = new StringBuilder();
@@ -34,7 +34,7 @@ namespace RssDataProvider
         private global::ColumnMap arrayMap = new global::ColumnMap();
         private global::ColumnMap aggregateMap = new global::ColumnMap();
         private global::ColumnMap delimitedMap = new global::ColumnMap();
-        private string aggregateFormat = F;
+        private string aggregateFormat = DefaultAggregateFormat;
         private string fieldDelimiter = ",";
         private List<string> repeatPaths = new List<string>();
         private List<string> subRepeatPaths = new List<string>();
@@ -47,28 +47,28 @@ namespace RssDataProvider
 
         public DataPusher(ConfigSource context) { this.context = context; }
 
-        // --- settings, in the callers' names ---
-        public void Rl(IConfigurable rows) { receiver = rows; }
-        public void RF(int size) { pageSize = size > 0 ? size : 1000; }
-        public void b(bool value) { vectorItems = value; }
-        public void V(bool value) { skipEmpty = value; }
-        public void Rn(bool value) { repeatOrder = value; }
-        public void E(bool value) { trimValues = value; }
-        public void Rt(char value) { delimiter = value; }
-        public void G(bool value) { attributes = value; }
-        public void c(bool value) { indexParents = value; }
-        public void x(string value) { prefix = value ?? ""; }
-        public void o(bool value) { usePrefix = value || prefix.Length > 0; }
-        public void Rb(bool value) { rowIfMissingSubRepeat = value; }
-        public void RM(global::ColumnMap map) { arrayMap = map; }
-        public void RR(global::ColumnMap map) { aggregateMap = map; }
-        public void RH(string format) { aggregateFormat = format; }
-        public void RK(global::ColumnMap map) { delimitedMap = map; }
-        public void RJ(string value) { fieldDelimiter = value; }
-        public void s(ItemList<string> paths) { subRepeatPaths = Normalize(paths); }
+        // --- settings ---
+        public void SetReceiver(IConfigurable rows) { receiver = rows; }
+        public void SetPageSize(int size) { pageSize = size > 0 ? size : 1000; }
+        public void SetVectorItems(bool value) { vectorItems = value; }
+        public void SetSkipEmpty(bool value) { skipEmpty = value; }
+        public void SetRepeatOrder(bool value) { repeatOrder = value; }
+        public void SetTrimValues(bool value) { trimValues = value; }
+        public void SetPathDelimiter(char value) { delimiter = value; }
+        public void SetReadAttributes(bool value) { attributes = value; }
+        public void SetIndexParents(bool value) { indexParents = value; }
+        public void SetPushPrefix(string value) { prefix = value ?? ""; }
+        public void SetOutputPrefix(bool value) { usePrefix = value || prefix.Length > 0; }
+        public void SetRowIfMissingSubRepeat(bool value) { rowIfMissingSubRepeat = value; }
+        public void SetArrayMap(global::ColumnMap map) { arrayMap = map; }
+        public void SetAggregateMap(global::ColumnMap map) { aggregateMap = map; }
+        public void SetAggregateFormat(string format) { aggregateFormat = format; }
+        public void SetDelimitedMap(global::ColumnMap map) { delimitedMap = map; }
+        public void SetFieldDelimiter(string value) { fieldDelimiter = value; }
+        public void SetSubRepeatPaths(ItemList<string> paths) { subRepeatPaths = Normalize(paths); }
 
         /// <summary>Sets the absolute paths whose values are kept by name, the repeat paths, and whether every row carries every tag of its page.</summary>
-        public void T(global::ColumnMap elements, ItemList<string> repeats, bool allRepeatElementTags)
+        public void SetPaths(global::ColumnMap elements, ItemList<string> repeats, bool allRepeatElementTags)
         {
             elementMap = elements;
             repeatPaths = Normalize(repeats);
@@ -77,7 +77,7 @@ namespace RssDataProvider
         }
 
         /// <summary>The values found at the element-map paths, by their names.</summary>
-        public TypeMap<string, StringList<string>> G() => found;
+        public TypeMap<string, StringList<string>> GetElementMapValues() => found;
 
         public void SetContentType(string value) { contentType = value; }
 
