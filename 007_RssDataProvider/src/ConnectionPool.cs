@@ -599,16 +599,16 @@ namespace RssDataProvider {
             // "CONTAINS" contains, the expected text wins; later entries are not checked.
             for (int i = 0; i < Responses.Size(); i++) {
                 ErrorResult response = Responses.Get(i);
-                if (this.jsonNavigator.v(response.D())) {
-                    this.jsonNavigator.N(response.D());
+                if (this.jsonNavigator.v(response.GetPath())) {
+                    this.jsonNavigator.N(response.GetPath());
                     string value = JsonText.Trim(this.jsonNavigator.p(), true);
-                    if (JsonText.EqualsIgnoreCase(response.f(), "CONTAINS")) {
-                        if (value.Contains(response.V())) {
+                    if (JsonText.EqualsIgnoreCase(response.GetMode(), "CONTAINS")) {
+                        if (value.Contains(response.GetCode())) {
                             match = response;
                             break;
                         }
                     } else {
-                        if (value.Equals(response.V())) {
+                        if (value.Equals(response.GetCode())) {
                             match = response;
                             break;
                         }
@@ -660,11 +660,11 @@ namespace RssDataProvider {
             if (match != null) {
                 string code = errorCode;
                 if (JsonText.IsNullOrEmpty(code)) {
-                    code = match.V();
+                    code = match.GetCode();
                 }
 
                 ErrorResult result = new ErrorResult(code, this.message.ToString());
-                result.G(match);
+                result.SetMatched(match);
                 return result;
             }
 
@@ -715,16 +715,16 @@ namespace RssDataProvider {
             ErrorResult match = null;
             for (int i = 0; i < Responses.Size(); i++) {
                 ErrorResult response = Responses.Get(i);
-                if (this.xmlReader.HasFeature(response.D())) {
-                    this.xmlReader.SetCurrentBaseUri(response.D());
+                if (this.xmlReader.HasFeature(response.GetPath())) {
+                    this.xmlReader.SetCurrentBaseUri(response.GetPath());
                     string value = JsonText.Trim(this.xmlReader.GetValueText(), true);
-                    if (JsonText.EqualsIgnoreCase(response.f(), "CONTAINS")) {
-                        if (value.Contains(response.V())) {
+                    if (JsonText.EqualsIgnoreCase(response.GetMode(), "CONTAINS")) {
+                        if (value.Contains(response.GetCode())) {
                             match = response;
                             break;
                         }
                     } else {
-                        if (value.Equals(response.V())) {
+                        if (value.Equals(response.GetCode())) {
                             match = response;
                             break;
                         }
@@ -795,9 +795,9 @@ namespace RssDataProvider {
         }
 
         private void LoadOptions(HttpRequestOptions options) {
-            PrimaryNames = options.dW();
-            SecondaryNames = options.dG();
-            Responses = options.GC();
+            PrimaryNames = options.GetErrorMessagePaths();
+            SecondaryNames = options.GetSecondaryErrorMessagePaths();
+            Responses = options.GetErrorResponses();
         }
 
         protected internal static readonly string InternalErrorCode = "500";
@@ -805,25 +805,25 @@ namespace RssDataProvider {
 
     internal class AttachedSink : ChannelBase,IContentSink,IByteSink {
         protected internal override void Attach(ChannelHost host) {
-            host.D(this);
+            host.AddLowLevelHttpEventListener(this);
         }
 
         protected internal override void Detach(ChannelHost host) {
-            host.D(null);
+            host.AddLowLevelHttpEventListener(null);
         }
 
         public virtual void OnDataChunk(int channel, long position, int flags, byte[] data) {
-            base.m(channel, data, 0, data.Length);
+            base.KeepChunk(channel, data, 0, data.Length);
         }
     }
 
     internal class AttachedSource : ChannelBase,IAttachable {
         protected internal override void Attach(ChannelHost host) {
-            host.L(this);
+            host.SetInputSource(this);
         }
 
         protected internal override void Detach(ChannelHost host) {
-            host.L((IAttachable)null);
+            host.SetInputSource((IAttachable)null);
         }
     }
 

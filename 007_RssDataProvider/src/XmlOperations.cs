@@ -295,7 +295,7 @@ if(base.HttpConnection!=null && PushResponseHeaders)
 for(int i=0;i<Request.Count("pushresponseheader");i++)
 {
 string header=Request.GetAt("pushresponseheader",i).ToLower();
-row.Push("header:"+header,(string)base.HttpConnection.G().Get(header));
+row.Push("header:"+header,(string)base.HttpConnection.GetResponseHeaders().Get(header));
 }
 }
 int aggregateCount=Request.Count("aggregatename");

@@ -49,7 +49,7 @@ namespace RssDataProvider
         protected internal abstract void Detach(ChannelHost host);
 
         /// <summary>Keeps a chunk of the body.</summary>
-        protected internal void m(int channel, byte[] bytes, int offset, int count)
+        protected internal void KeepChunk(int channel, byte[] bytes, int offset, int count)
         {
             if (channel != 1) return;
             received = true;
@@ -157,16 +157,16 @@ namespace RssDataProvider
         public void AddHeader(string name, string value) { if (!StringUtil2.IsNullOrEmpty(name)) headers.Put(name, value); }
 
         /// <summary>The error-message paths (the first is the one the request was given).</summary>
-        public ColumnList<string> dW()
+        public ColumnList<string> GetErrorMessagePaths()
         {
             ColumnList<string> list = new ColumnList<string>();
             if (!StringUtil2.IsNullOrEmpty(errorMessagePath)) list.Add(errorMessagePath);
             return list;
         }
         /// <summary>The secondary error-message paths (none are set by the operations).</summary>
-        public ColumnList<string> dG() => new ColumnList<string>();
+        public ColumnList<string> GetSecondaryErrorMessagePaths() => new ColumnList<string>();
         /// <summary>The expected error responses (none are set by the operations).</summary>
-        public ColumnList<ErrorResult> GC() => new ColumnList<ErrorResult>();
+        public ColumnList<ErrorResult> GetErrorResponses() => new ColumnList<ErrorResult>();
 
         internal string Setting(string name) => settings.Get(name);
         internal string Accept => accept;
@@ -187,12 +187,11 @@ namespace RssDataProvider
         public ChannelHost(HttpRequestOptions options) { this.options = options; }
 
         public void AddLowLevelHttpEventListener(IContentSink listener) { sink = listener; }
-        public void D(IContentSink listener) { sink = listener; }
-        public void L(IAttachable value) { source = value; }
+                public void SetInputSource(IAttachable value) { source = value; }
         public void SetInputData(string value) { inputData = value; }
 
         /// <summary>The response headers by lower-case name.</summary>
-        public global::ColumnMap G() => responseHeaders;
+        public global::ColumnMap GetResponseHeaders() => responseHeaders;
 
         /// <summary>Sends the request with the method and hands the response to the listener.</summary>
         public void Get(string method)

@@ -8,7 +8,7 @@ namespace RssDataProvider
     using System.Globalization;
     using System.Text;
 
-    /// <summary>A failure with a code (V()) and a message.</summary>
+    /// <summary>A failure with a code and a message.</summary>
     internal class FtpException : CacheException
     {
         private readonly string code;
@@ -17,11 +17,11 @@ namespace RssDataProvider
 
         public FtpException(string code, string message, Exception inner) : base(code, message, inner) { this.code = code; }
 
-        public string V() => code;
+        public string GetCode() => code;
     }
 
     /// <summary>
-    /// An expected error response (the path D() whose value V() marks it, compared as f():
+    /// An expected error response (the path GetPath() whose value GetCode() marks it, compared as GetMode():
     /// EQUALS or CONTAINS), or the error found for one (code and message).
     /// </summary>
     internal class ErrorResult : FtpException
@@ -38,10 +38,10 @@ namespace RssDataProvider
             this.mode = mode;
         }
 
-        public string D() => path;
-        public string f() => mode;
+        public string GetPath() => path;
+        public string GetMode() => mode;
         /// <summary>The expected response this error was found for.</summary>
-        public void G(ErrorResult response) { matched = response; }
+        public void SetMatched(ErrorResult response) { matched = response; }
         public ErrorResult GetMatched() => matched;
     }
 
