@@ -485,10 +485,10 @@ this.listener=listener;
 try
 {
 parser=new XmlReaderCore(this,owner==null?this:owner);
-parser.go(true);
+parser.SetIgnoreComments(true);
 parser.gN(true);
-parser.gj(true);
-parser.gf("");
+parser.SetIgnoreWhitespace(true);
+parser.MoveTo("");
 }
 catch(XmlWriterException)
 {}
@@ -505,7 +505,7 @@ public void SetIgnoreComments(bool value)
 {
 try
 {
-parser.go(value);
+parser.SetIgnoreComments(value);
 }
 catch(XmlWriterException ex)
 {
@@ -514,24 +514,24 @@ throw new XmlOperationException(ex);
 }
 public int GetAttributeCount()
 {
-int count=parser.qg().Count;
+int count=parser.GetAttributes().Count;
 return count;
 }
 public string GetAttributeName(int index)
 {
-string value=((NamespaceDeclaration)parser.qg()[index]).M();
+string value=((NamespaceDeclaration)parser.GetAttributes()[index]).GetName();
 return value;
 }
 public string GetAttributeValue(int index)
 {
-string value=((NamespaceDeclaration)parser.qg()[index]).V();
+string value=((NamespaceDeclaration)parser.GetAttributes()[index]).GetValue();
 return value;
 }
 public void SetIgnoreWhitespace(bool value)
 {
 try
 {
-parser.gj(value);
+parser.SetIgnoreWhitespace(value);
 }
 catch(XmlWriterException ex)
 {
@@ -540,79 +540,79 @@ throw new XmlOperationException(ex);
 }
 public int GetChildCount()
 {
-int count=parser.qF().Count;
+int count=parser.GetChildren().Count;
 return count;
 }
 public string GetChildName(int index)
 {
-string value=((NativeNode)parser.qF()[index]).L();
+string value=((NativeNode)parser.GetChildren()[index]).GetName();
 return value;
 }
 public string GetChildValue(int index)
 {
-string value=((NativeNode)parser.qF()[index]).j();
+string value=((NativeNode)parser.GetChildren()[index]).GetText();
 return value;
 }
 public string GetChildKind(int index)
 {
-string value=((NativeNode)parser.qF()[index]).E();
+string value=((NativeNode)parser.GetChildren()[index]).GetKind();
 return value;
 }
 public string GetChildNamespace(int index)
 {
-string value=((NativeNode)parser.qF()[index]).c();
+string value=((NativeNode)parser.GetChildren()[index]).GetNamespace();
 return value;
 }
 public int GetNodeCount()
 {
-int count=parser.qj().Count;
+int count=parser.GetNamespaces().Count;
 return count;
 }
 public string GetNodeName(int index)
 {
-string value=((NativeElement)parser.qj()[index]).i();
+string value=((NativeElement)parser.GetNamespaces()[index]).GetName();
 return value;
 }
 public string GetNodeValue(int index)
 {
-string value=((NativeElement)parser.qj()[index]).w();
+string value=((NativeElement)parser.GetNamespaces()[index]).GetValue();
 return value;
 }
 public string GetNodePrefix(int index)
 {
-string value=((NativeElement)parser.qj()[index]).Y();
+string value=((NativeElement)parser.GetNamespaces()[index]).GetPrefix();
 return value;
 }
 public string GetNodeBaseUri(int index)
 {
-string value=((NativeElement)parser.qj()[index]).s();
+string value=((NativeElement)parser.GetNamespaces()[index]).GetOwnerName();
 return value;
 }
 public string GetCurrentName()
 {
-string value=parser.qi();
+string value=parser.GetCurrentName();
 return value;
 }
 public string GetCurrentValue()
 {
-string value=parser.qN();
+string value=parser.GetCurrentValue();
 return value;
 }
 public string GetCurrentPrefix()
 {
-string value=parser.qx();
+string value=parser.GetCurrentPrefix();
 return value;
 }
 public string GetCurrentBaseUri()
 {
-string value=parser.qb();
+string value=parser.GetCurrentPath();
 return value;
 }
 public void SetCurrentBaseUri(string value)
 {
 try
 {
-parser.gf(value);
+parser.MoveTo(value);
 }
 catch(XmlWriterException ex)
 {
@@ -621,24 +621,24 @@ throw new XmlOperationException(ex);
 }
 public string GetLocalName()
 {
-string value=parser.qm();
+string value=parser.GetLocalName();
 return value;
 }
 public string GetNamespaceUri()
 {
-string value=parser.qU();
+string value=parser.GetNamespaceUri();
 return value;
 }
 public string GetValueText()
 {
-string value=parser.qe();
+string value=parser.GetValueText();
 return value;
 }
 public void WriteChars(char[] buffer,int offset,int count)
 {
 try
 {
-parser.u(buffer,offset,count);
+parser.AppendInput(buffer,offset,count);
 }
 catch(XmlWriterException ex)
 {
@@ -649,7 +649,7 @@ public string ResolveNamespace(string value)
 {
 try
 {
-return parser.V(value);
+return parser.LookupNamespace(value);
 }
 catch(XmlWriterException ex)
 {
@@ -660,7 +660,7 @@ public string ReadSetting(string value)
 {
 try
 {
-return parser.o(value);
+return parser.Config(value);
 }
 catch(XmlWriterException ex)
 {
@@ -671,7 +671,7 @@ public void CloseDocument()
 {
 try
 {
-parser.qO();
+parser.EndInput();
 }
 catch(XmlWriterException ex)
 {
@@ -682,7 +682,7 @@ public bool HasFeature(string value)
 {
 try
 {
-return parser.gE(value);
+return parser.HasElement(value);
 }
 catch(XmlWriterException ex)
 {
@@ -693,7 +693,7 @@ public void StartElement(string value)
 {
 try
 {
-parser.w(value);
+parser.SetInputText(value);
 }
 catch(XmlWriterException ex)
 {
@@ -704,7 +704,7 @@ public void EndElement(string value)
 {
 try
 {
-parser.gM(value);
+parser.SetInputFile(value);
 }
 catch(XmlWriterException ex)
 {

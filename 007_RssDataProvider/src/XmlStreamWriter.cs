@@ -181,7 +181,7 @@ namespace RssDataProvider
             OpenElement openElement = new OpenElement(array2[0], array[0], e);
             if (this.elements.x())
             {
-                openElement.o("", "").E(true);
+                openElement.o("", "").SetWritten(true);
             }
             this.elements.f(openElement);
             if (this.FindNamespace(array2[0], e, true) == null)
@@ -504,16 +504,16 @@ namespace RssDataProvider
             while (num < openElement.eiz.k())
             {
                 NamespaceDeclaration declaration = (NamespaceDeclaration)openElement.eiz.f(num);
-                if (!declaration.a())
+                if (!declaration.IsWritten())
                 {
-                    declaration.E(true);
+                    declaration.SetWritten(true);
                     this.WriteText(" xmlns");
-                    if (declaration.M().Length > 0)
+                    if (declaration.GetName().Length > 0)
                     {
-                        this.WriteText(":" + declaration.M());
+                        this.WriteText(":" + declaration.GetName());
                     }
                     this.WriteText("=");
-                    this.WriteQuoted(declaration.V());
+                    this.WriteQuoted(declaration.GetValue());
                 }
                 num++;
             }
@@ -529,13 +529,13 @@ namespace RssDataProvider
                 NamespaceDeclaration declaration = openElement.i(d);
                 if (declaration != null)
                 {
-                    if (declaration.x(e))
+                    if (declaration.HasUri(e))
                     {
                         return declaration;
                     }
                     if (num == 0 && !aa)
                     {
-                        string value = "The prefix \"" + d + "\" cannot be mapped to namespace \"" + e + "\" because it has already been mapped to \"" + declaration.V() + "\".";
+                        string value = "The prefix \"" + d + "\" cannot be mapped to namespace \"" + e + "\" because it has already been mapped to \"" + declaration.GetValue() + "\".";
                         throw new XmlWriterException(401, value);
                     }
                     return null;

@@ -77,13 +77,13 @@ namespace RssDataProvider
         private readonly string name, value;
         private bool written;
         public NamespaceDeclaration(string name, string value) { this.name = name; this.value = value; }
-        public string M() => name;
-        public string V() => value;
+        public string GetName() => name;
+        public string GetValue() => value;
         /// <summary>Whether the declaration is already written (the writer's use).</summary>
-        public bool a() => written;
-        public void E(bool value) { written = value; }
+        public bool IsWritten() => written;
+        public void SetWritten(bool value) { written = value; }
         /// <summary>Whether it declares this namespace.</summary>
-        public bool x(string uri) => string.Equals(value ?? "", uri ?? "");
+        public bool HasUri(string uri) => string.Equals(value ?? "", uri ?? "");
     }
 
     /// <summary>A child element of the current element: L() name, j() text, E() kind, c() namespace.</summary>
@@ -91,10 +91,10 @@ namespace RssDataProvider
     {
         private readonly XmlNode node;
         public NativeNode(XmlNode node) { this.node = node; }
-        public string L() => node.Name;
-        public string j() => node.InnerText;
-        public string E() => node.NodeType.ToString();
-        public string c() => node.NamespaceURI;
+        public string GetName() => node.Name;
+        public string GetText() => node.InnerText;
+        public string GetKind() => node.NodeType.ToString();
+        public string GetNamespace() => node.NamespaceURI;
     }
 
     /// <summary>A namespace in scope: i() its name (xmlns:p), w() its URI, Y() its prefix, s() the element it is declared on.</summary>
@@ -102,10 +102,10 @@ namespace RssDataProvider
     {
         private readonly XmlAttribute declaration;
         public NativeElement(XmlAttribute declaration) { this.declaration = declaration; }
-        public string i() => declaration.Name;
-        public string w() => declaration.Value;
-        public string Y() => declaration.Name == "xmlns" ? "" : declaration.LocalName;
-        public string s() => declaration.OwnerElement == null ? null : declaration.OwnerElement.Name;
+        public string GetName() => declaration.Name;
+        public string GetValue() => declaration.Value;
+        public string GetPrefix() => declaration.Name == "xmlns" ? "" : declaration.LocalName;
+        public string GetOwnerName() => declaration.OwnerElement == null ? null : declaration.OwnerElement.Name;
     }
 
     /// <summary>The XML reader behind XmlReaderWrapper.</summary>
@@ -122,21 +122,21 @@ namespace RssDataProvider
 
         public XmlReaderCore(XmlReaderWrapper events, object owner) { this.events = events; }
 
-        public void go(bool value) { ignoreComments = value; }
+        public void SetIgnoreComments(bool value) { ignoreComments = value; }
         public void gN(bool value) { }
-        public void gj(bool value) { ignoreWhitespace = value; }
+        public void SetIgnoreWhitespace(bool value) { ignoreWhitespace = value; }
 
         /// <summary>The document's text is read from this file.</summary>
-        public void gM(string path) { file = path; }
+        public void SetInputFile(string path) { file = path; }
         /// <summary>The document's text is this text.</summary>
-        public void w(string text) { input.Length = 0; input.Append(text); file = null; }
+        public void SetInputText(string text) { input.Length = 0; input.Append(text); file = null; }
         /// <summary>More of the document's text.</summary>
-        public void u(char[] chars, int offset, int count) { input.Append(chars, offset, count); }
+        public void AppendInput(char[] chars, int offset, int count) { input.Append(chars, offset, count); }
         public void qq() { }
         public void i(bool value) { }
 
         /// <summary>Ends the input: loads the document, reports its events and stands at the root.</summary>
-        public void qO()
+        public void EndInput()
         {
             System.Xml.XmlDocument d = new System.Xml.XmlDocument();
             d.PreserveWhitespace = preserveWhitespace;
@@ -188,7 +188,7 @@ namespace RssDataProvider
         }
 
         /// <summary>Reads ("Name") or sets ("Name=Value") a setting.</summary>
-        public string o(string setting)
+        public string Config(string setting)
         {
             int eq = setting.IndexOf('=');
             string name = eq < 0 ? setting : setting.Substring(0, eq);
@@ -202,7 +202,7 @@ namespace RssDataProvider
         }
 
         /// <summary>Moves the current position.</summary>
-        public void gf(string path)
+        public void MoveTo(string path)
         {
             if (string.IsNullOrEmpty(path)) return;
             XmlNode n = Find(path);
@@ -211,10 +211,10 @@ namespace RssDataProvider
         }
 
         /// <summary>Whether a path leads to an element.</summary>
-        public bool gE(string path) => Find(path) != null;
+        public bool HasElement(string path) => Find(path) != null;
 
         /// <summary>The current position: "/" at the root, else "/name[n]/name[n]/".</summary>
-        public string qb()
+        public string GetCurrentPath()
         {
             if (current == null || current is System.Xml.XmlDocument) return "/";
             StringBuilder sb = new StringBuilder();
@@ -225,15 +225,15 @@ namespace RssDataProvider
             return "/" + sb;
         }
 
-        public string qi() => current == null ? null : current.Name;
-        public string qN() => current == null ? null : current.InnerText;
-        public string qe() => current == null ? null : current.InnerText;
-        public string qx() => current == null ? null : current.Prefix;
-        public string qm() => current == null ? null : current.LocalName;
-        public string qU() => current == null ? null : current.NamespaceURI;
+        public string GetCurrentName() => current == null ? null : current.Name;
+        public string GetCurrentValue() => current == null ? null : current.InnerText;
+        public string GetValueText() => current == null ? null : current.InnerText;
+        public string GetCurrentPrefix() => current == null ? null : current.Prefix;
+        public string GetLocalName() => current == null ? null : current.LocalName;
+        public string GetNamespaceUri() => current == null ? null : current.NamespaceURI;
 
         /// <summary>The current element's attributes (namespace declarations left out).</summary>
-        public ArrayList qg()
+        public ArrayList GetAttributes()
         {
             ArrayList list = new ArrayList();
             if (current != null && current.Attributes != null)
@@ -247,7 +247,7 @@ namespace RssDataProvider
         }
 
         /// <summary>The current element's child elements.</summary>
-        public ArrayList qF()
+        public ArrayList GetChildren()
         {
             ArrayList list = new ArrayList();
             if (current != null)
@@ -258,7 +258,7 @@ namespace RssDataProvider
         }
 
         /// <summary>The namespaces declared on the current element and above it.</summary>
-        public ArrayList qj()
+        public ArrayList GetNamespaces()
         {
             ArrayList list = new ArrayList();
             for (XmlNode n = current; n != null; n = n.ParentNode)
@@ -273,7 +273,7 @@ namespace RssDataProvider
         }
 
         /// <summary>The namespace URI of a prefix at the current position.</summary>
-        public string V(string prefix) => current == null ? null : current.GetNamespaceOfPrefix(prefix);
+        public string LookupNamespace(string prefix) => current == null ? null : current.GetNamespaceOfPrefix(prefix);
 
         public void Dispose() { doc = null; current = null; }
 

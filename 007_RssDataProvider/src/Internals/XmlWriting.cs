@@ -112,7 +112,7 @@ namespace RssDataProvider
             for (int n = 0; n < eiz.k(); n++)
             {
                 NamespaceDeclaration d = (NamespaceDeclaration)eiz.f(n);
-                if (d.M() == prefix) return d;
+                if (d.GetName() == prefix) return d;
             }
             return null;
         }
