@@ -34,11 +34,11 @@ namespace RssDataProvider
                         g = e.Get(e.Size() - 1);
                         if (g.Kind == 1)
                         {
-                            k = b.UZ(g.Name);
+                            k = b.GetAttribute(g.Name);
                         }
                         else
                         {
-                            k = b.UF();
+                            k = b.GetCurrentValue();
                         }
                     }
                     else
@@ -101,7 +101,7 @@ namespace RssDataProvider
                 }
                 else
                 {
-                    l = StringUtil2.IfEmpty(b.Ud(), "/");
+                    l = StringUtil2.IfEmpty(b.GetCurrentBaseUri(), "/");
                     m = k.StartsWith("/");
                     n = null;
                     r = null;
@@ -155,7 +155,7 @@ namespace RssDataProvider
                                 y = l;
                                 if (m)
                                 {
-                                    b.US(y = "/[1]/");
+                                    b.SetCurrentBaseUri(y = "/[1]/");
                                     v = r.Size() > 1 ? r.Get(1) : null;
                                     // The parsed path starts with an empty root node and then the
                                     // first real step. A plain "[1]" step is taken as given; any
@@ -189,7 +189,7 @@ namespace RssDataProvider
                                         {
                                             z.Append(n.Get(aa).Name).Append("/");
                                         }
-                                        b.US(y = z.ToString());
+                                        b.SetCurrentBaseUri(y = z.ToString());
                                     }
                                     else
                                     {
@@ -226,10 +226,10 @@ namespace RssDataProvider
                                     for (aa = 0; aa < ad.Size(); aa++)
                                     {
                                         ag = ad.Get(aa);
-                                        b.US(ag);
+                                        b.SetCurrentBaseUri(ag);
                                         if (af)
                                         {
-                                            if (b.UI(ae.Name))
+                                            if (b.HasFeature(ae.Name))
                                             {
                                                 g.Add(ag + ae.Name + "/");
                                             }
@@ -241,15 +241,15 @@ namespace RssDataProvider
                                             // sibling is probed from the same parent.
                                             ah = 1;
                                             k = "[1]";
-                                            while (b.UI(k))
+                                            while (b.HasFeature(k))
                                             {
-                                                b.US(k);
+                                                b.SetCurrentBaseUri(k);
                                                 y = ag + k + "/";
                                                 if (MatchesNode(b, y, ae))
                                                 {
                                                     g.Add(y);
                                                 }
-                                                b.US("..");
+                                                b.SetCurrentBaseUri("..");
                                                 k = "[" + (ah = ah + 1) + "]";
                                             }
                                         }
@@ -269,7 +269,7 @@ namespace RssDataProvider
                             {
                                 if (NavigateTo(b, r))
                                 {
-                                    y = b.Ud();
+                                    y = b.GetCurrentBaseUri();
                                     // Makes the trailing slash of the result follow the request's
                                     // last character. For example, a request ending in "/" with a
                                     // position of "a/b" gives "a/b/".
@@ -304,7 +304,7 @@ namespace RssDataProvider
                                         while (true)
                                         {
                                             al = y + "[" + ak++ + "]";
-                                            if (b.UI(al))
+                                            if (b.HasFeature(al))
                                             {
                                                 g.Add(al);
                                             }
@@ -322,7 +322,7 @@ namespace RssDataProvider
                             // Always returns to the starting position l, even after an early
                             // return or an exception, so callers see the same position before and
                             // after.
-                            b.US(l);
+                            b.SetCurrentBaseUri(l);
                         }
                         am = g;
                     }
@@ -381,13 +381,13 @@ namespace RssDataProvider
                     }
                     e.Append(l).Append("/");
                 }
-                if (!b.UI(e.ToString()))
+                if (!b.HasFeature(e.ToString()))
                 {
                     m = false;
                 }
                 else
                 {
-                    b.US(e.ToString());
+                    b.SetCurrentBaseUri(e.ToString());
                     m = true;
                 }
             }
@@ -419,7 +419,7 @@ namespace RssDataProvider
             {
                 // Quick rejection when no child with this name exists, which avoids the numbered
                 // scan.
-                if (!b.UI(d + e.Name))
+                if (!b.HasFeature(d + e.Name))
                 {
                     m = null;
                 }
@@ -433,10 +433,10 @@ namespace RssDataProvider
                         {
                             k = "[" + g + "]";
                             l = d + k;
-                            if (b.UI(l))
+                            if (b.HasFeature(l))
                             {
-                                b.US(l);
-                                if (e.Name.Equals(b.UR()))
+                                b.SetCurrentBaseUri(l);
+                                if (e.Name.Equals(b.GetCurrentName()))
                                 {
                                     if (MatchesPredicates(b, l, e.Predicates))
                                     {
@@ -454,7 +454,7 @@ namespace RssDataProvider
                     {
                         // Returns to d whether a match was found or not, because the scan moved
                         // into each child.
-                        b.US(d);
+                        b.SetCurrentBaseUri(d);
                     }
                     m = null;
                 }
@@ -473,7 +473,7 @@ namespace RssDataProvider
             {
                 g = true;
             }
-            else if (e.Kind == 0 && e.Name.Equals(b.UR()))
+            else if (e.Kind == 0 && e.Name.Equals(b.GetCurrentName()))
             {
                 if (e.Predicates == null || e.Predicates.Size() <= 0)
                 {
@@ -515,7 +515,7 @@ namespace RssDataProvider
                 {
                     if (g > 0)
                     {
-                        b.US(d);
+                        b.SetCurrentBaseUri(d);
                     }
                     if (EvaluatePredicate(b, d, l, m))
                     {
@@ -526,7 +526,7 @@ namespace RssDataProvider
                 }
                 g++;
             }
-            b.US(d);
+            b.SetCurrentBaseUri(d);
             if (g >= e.Size())
             {
                 return true;
@@ -582,11 +582,11 @@ namespace RssDataProvider
             }
             else if (e.StartsWith("@"))
             {
-                k = b.UZ(e.Substring(1));
+                k = b.GetAttribute(e.Substring(1));
             }
             else if (e.Equals(".")) 
             {
-                k = b.UF();
+                k = b.GetCurrentValue();
             }
             else
             {
@@ -603,7 +603,7 @@ namespace RssDataProvider
             {
                 // Resolving the left side may have moved the position, so it is reset to d before
                 // the right side is resolved.
-                b.US(d);
+                b.SetCurrentBaseUri(d);
                 l = null;
                 if (g.StartsWith("'") || g.StartsWith("\""))
                 {
@@ -611,11 +611,11 @@ namespace RssDataProvider
                 }
                 else if (g.StartsWith("@"))
                 {
-                    l = b.UZ(g.Substring(1));
+                    l = b.GetAttribute(g.Substring(1));
                 }
                 else if (g.Equals(".")) 
                 {
-                    l = b.UF();
+                    l = b.GetCurrentValue();
                 }
                 else
                 {

@@ -13,17 +13,11 @@ namespace RssDataProvider
     internal interface XmlReaderHandle
     {
         /// <summary>The value of the current element's attribute of that name.</summary>
-        string UZ(string name);
+        string GetAttribute(string name);
         /// <summary>The current element's text.</summary>
-        string UF();
-        /// <summary>The current position.</summary>
-        string Ud();
-        /// <summary>Moves the current position.</summary>
-        void US(string path);
+        string GetCurrentValue();
         /// <summary>Whether a path leads to an element.</summary>
-        bool UI(string path);
-        /// <summary>The current element's name.</summary>
-        string UR();
+        bool HasFeature(string path);
         bool MatchesUri(string uri);
         string GetCurrentBaseUri();
         void SetCurrentBaseUri(string value);
@@ -49,14 +43,14 @@ namespace RssDataProvider
     }
 
     /// <summary>
-    /// The base of XmlReaderWrapper: the short names XPathHelper calls, on the wrapper's own
+    /// The base of XmlReaderWrapper: the attribute lookup XPathHelper calls, on the wrapper's own
     /// members.
     /// </summary>
     internal class XmlReaderBase
     {
         private XmlReaderWrapper Self => (XmlReaderWrapper)this;
 
-        public string UZ(string name)
+        public string GetAttribute(string name)
         {
             for (int i = 0; i < Self.GetAttributeCount(); i++)
             {
@@ -64,11 +58,6 @@ namespace RssDataProvider
             }
             return null;
         }
-        public string UF() => Self.GetCurrentValue();
-        public string Ud() => Self.GetCurrentBaseUri();
-        public void US(string path) => Self.SetCurrentBaseUri(path);
-        public bool UI(string path) => Self.HasFeature(path);
-        public string UR() => Self.GetCurrentName();
     }
 
     /// <summary>An attribute of the current element, or a prefix declaration of an element being written: M() its name or prefix, V() its value or namespace.</summary>
