@@ -736,62 +736,62 @@ throw new XmlOperationException(ex);
 public virtual void OnStartDocument(string value)
 {
 if(listener!=null)
-listener.mv(value);
+listener.OnCharacters(value);
 }
 public virtual void OnComment(string value)
 {
 if(listener!=null)
-listener.mC(value);
+listener.OnComment(value);
 }
 public virtual void OnElementEnd(string namespaceUri,string prefix,string name,bool flag)
 {
 if(listener!=null)
-listener.X(namespaceUri,prefix,name,flag);
+listener.OnElementEnd(namespaceUri,prefix,name,flag);
 }
 public virtual void OnText(string value)
 {
 if(listener!=null)
-listener.mB(value);
+listener.OnText(value);
 }
 public virtual void OnAttribute(int index,string value)
 {
 if(listener!=null)
-listener.WA(index,value);
+listener.OnAttribute(index,value);
 }
 public virtual void OnElementStart(string value,string[] attributes)
 {
 if(listener!=null)
-listener.WJ(value,attributes);
+listener.OnElementStart(value,attributes);
 }
 public virtual void OnProcessingInstruction(string value)
 {
 if(listener!=null)
-listener.mR(value);
+listener.OnProcessingInstruction(value);
 }
 public virtual void OnWhitespace(string value)
 {
 if(listener!=null)
-listener.md(value);
+listener.OnWhitespace(value);
 }
 public virtual void OnEvdefen(string value)
 {
 if(listener!=null)
-listener.mF(value);
+listener.OnEvdefen(value);
 }
 public virtual void OnEntity(string name,string value)
 {
 if(listener!=null)
-listener.WO(name,value);
+listener.OnEntity(name,value);
 }
 public virtual void OnElementBegin(string namespaceUri,string prefix,string name,bool flag)
 {
 if(listener!=null)
-listener.A(namespaceUri,prefix,name,flag);
+listener.OnElementBegin(namespaceUri,prefix,name,flag);
 }
 public virtual void OnDeclaration(string name,string value)
 {
 if(listener!=null)
-listener.Wl(name,value);
+listener.OnDeclaration(name,value);
 }
 }
 internal class XmlDocument:XmlReaderWrapper,XmlReaderHandle

@@ -206,7 +206,7 @@ namespace RssDataProvider
 		/// <summary>
 		/// Character data is gathered into xmlstr_path until its element closes.
 		/// </summary>
-		public  virtual void mv(string nodeName)
+		public  virtual void OnCharacters(string nodeName)
 		{
 			 // Every handler returns early once an error is set, so only the first failure is kept
 			 // and later rethrown by WS.
@@ -224,7 +224,7 @@ namespace RssDataProvider
 			 }
 		}
 
-		public  virtual void A(string ns, string nodeName, string qname, bool flatten)
+		public  virtual void OnElementBegin(string ns, string nodeName, string qname, bool flatten)
 		{
 			 if (this.error != null)
 			 {
@@ -363,7 +363,7 @@ namespace RssDataProvider
 		/// Element end. Stores the text of the row element or of a leaf, then restores the path,
 		/// text buffer and node stack.
 		/// </summary>
-		public  virtual void X(string ns, string nodeName, string qname, bool flatten)
+		public  virtual void OnElementEnd(string ns, string nodeName, string qname, bool flatten)
 		{
 			 if (this.error != null)
 			 {
@@ -459,7 +459,7 @@ namespace RssDataProvider
 			 this.PopPath();
 		}
 
-		public  void WO(string ns, string value)
+		public  void OnEntity(string ns, string value)
 		{
 			 if (this.error != null)
 			 {
@@ -468,35 +468,35 @@ namespace RssDataProvider
 			 xmlstr_path.Append(value);
 		}
 
-		public  void mB(string id)
+		public  void OnText(string id)
 		{
 		}
 
-		public  void WA(int strSize, string str)
+		public  void OnAttribute(int strSize, string str)
 		{
 		}
 
-		public  void WJ(string name, string[] values)
+		public  void OnElementStart(string name, string[] values)
 		{
 		}
 
-		public  void mR(string msg)
+		public  void OnProcessingInstruction(string msg)
 		{
 		}
 
-		public  void md(string msg)
+		public  void OnWhitespace(string msg)
 		{
 		}
 
-		public  void mF(string msg)
+		public  void OnEvdefen(string msg)
 		{
 		}
 
-		public  void Wl(string name, string systemid)
+		public  void OnDeclaration(string name, string systemid)
 		{
 		}
 
-		public  void mC(string cnt)
+		public  void OnComment(string cnt)
 		{
 		}
 

@@ -71,7 +71,7 @@ namespace RssDataProvider
 			}
 		}
 
-		public override void A(string ns, string nodeName, string qname, bool flatten)
+		public override void OnElementBegin(string ns, string nodeName, string qname, bool flatten)
 		{
 			 if (this.error != null)
 			 {
@@ -82,7 +82,7 @@ namespace RssDataProvider
 			wasFlattened = false;
 			// The parent path is captured before base.A extends it.
 			search_rfek = xpath_dsn.ToString();
-			base.A(ns, nodeName, qname, flatten);
+			base.OnElementBegin(ns, nodeName, qname, flatten);
 			if (xml.u())
 			{
 				 try
@@ -118,7 +118,7 @@ namespace RssDataProvider
 			}
 		}
 
-		public override void X(string ns, string nodeName, string qname, bool flatten)
+		public override void OnElementEnd(string ns, string nodeName, string qname, bool flatten)
 		{
 			 if (this.error != null)
 			 {
@@ -126,7 +126,7 @@ namespace RssDataProvider
 			 }
 			 try
 			 {
-				base.X(ns, nodeName, qname, flatten);
+				base.OnElementEnd(ns, nodeName, qname, flatten);
 				PopRepeatPath();
 			 }
 			 catch (Exception ex)

@@ -28,18 +28,18 @@ namespace RssDataProvider
     /// <summary>Receives the events of a read document (XmlStream).</summary>
     internal interface NativeXmlSettings
     {
-        void mv(string text);
-        void A(string ns, string nodeName, string qname, bool flatten);
-        void X(string ns, string nodeName, string qname, bool flatten);
-        void WO(string ns, string value);
-        void mB(string id);
-        void WA(int strSize, string str);
-        void WJ(string name, string[] values);
-        void mR(string msg);
-        void md(string msg);
-        void mF(string msg);
-        void Wl(string name, string systemid);
-        void mC(string cnt);
+        void OnCharacters(string text);
+        void OnElementBegin(string ns, string nodeName, string qname, bool flatten);
+        void OnElementEnd(string ns, string nodeName, string qname, bool flatten);
+        void OnEntity(string ns, string value);
+        void OnText(string id);
+        void OnAttribute(int strSize, string str);
+        void OnElementStart(string name, string[] values);
+        void OnProcessingInstruction(string msg);
+        void OnWhitespace(string msg);
+        void OnEvdefen(string msg);
+        void OnDeclaration(string name, string systemid);
+        void OnComment(string cnt);
     }
 
     /// <summary>
