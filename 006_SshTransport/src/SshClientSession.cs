@@ -277,142 +277,142 @@ namespace SshTransport {
 			}
 		}
 		protected internal override string ReadOption(IConnectionOptions option) {
-			if(option.H("UseNone")) {
-				if(option.H()) {
+			if(option.Matches("UseNone")) {
+				if(option.IsQuery()) {
 					return string.Concat((object)useNone);
 				}
-				useNone=option.P();
+				useNone=option.GetBool();
 			}
-			else if(option.H("AcceptAnyServerCert")||
-				option.H("SSHAcceptAnyServerHostKey")) {
-				if(option.H()) {
+			else if(option.Matches("AcceptAnyServerCert")||
+				option.Matches("SSHAcceptAnyServerHostKey")) {
+				if(option.IsQuery()) {
 					return string.Concat((object)IsAcceptAnyServerCert());
 				}
-				SetAcceptAnyServerCert(option.P());
+				SetAcceptAnyServerCert(option.GetBool());
 			}
-			else if(option.H("SSHAcceptServerHostKeyFingerPrint")) {
-				if(option.H()) {
+			else if(option.Matches("SSHAcceptServerHostKeyFingerPrint")) {
+				if(option.IsQuery()) {
 					return acceptedFingerprints;
 				}
-				acceptedFingerprints=option.K();
+				acceptedFingerprints=option.GetValue();
 			}
-			else if(option.H("SSHAcceptServerCAKey")) {
-				if(option.H()) {
+			else if(option.Matches("SSHAcceptServerCAKey")) {
+				if(option.IsQuery()) {
 					return GetKeepAliveInterval();
 				}
-				this.SetCaKey(option.K());
+				this.SetCaKey(option.GetValue());
 			}
-			else if(option.H("DoNotRepeatAuthMethods")) {
-				if(option.H()) {
+			else if(option.Matches("DoNotRepeatAuthMethods")) {
+				if(option.IsQuery()) {
 					return string.Concat((object)doNotRepeatAuthMethods);
 				}
-				doNotRepeatAuthMethods=option.P();
+				doNotRepeatAuthMethods=option.GetBool();
 			}
-			else if(option.H("ClientSSHVersion")||
-				option.H("ClientSSHVersionString")) {
-				if(option.H()) {
+			else if(option.Matches("ClientSSHVersion")||
+				option.Matches("ClientSSHVersionString")) {
+				if(option.IsQuery()) {
 					return this.GetSshVersion();
 				}
-				SetSshVersion(option.K());
+				SetSshVersion(option.GetValue());
 			}
-			else if(option.H("KerberosRealm")) {
-				if(option.H()) {
+			else if(option.Matches("KerberosRealm")) {
+				if(option.IsQuery()) {
 					return kerberosRealm;
 				}
-				kerberosRealm=option.l();
+				kerberosRealm=option.GetValue();
 			}
-			else if(option.H("KerberosDelegation")) {
-				if(option.H()) {
+			else if(option.Matches("KerberosDelegation")) {
+				if(option.IsQuery()) {
 					return string.Concat((object)kerberosDelegation);
 				}
-				kerberosDelegation=option.P();
+				kerberosDelegation=option.GetBool();
 			}
-			else if(option.H("GSSAPIMechanisms")) {
-				if(option.H()) {
+			else if(option.Matches("GSSAPIMechanisms")) {
+				if(option.IsQuery()) {
 					return string.Concat((object)GetGssapiMechanism());
 				}
-				this.SetGssapiMechanism(option.G());
+				this.SetGssapiMechanism(option.GetInt());
 			}
-			else if(option.H("KerberosCacheCredentials")) {
-				if(option.H()) {
+			else if(option.Matches("KerberosCacheCredentials")) {
+				if(option.IsQuery()) {
 					return string.Concat(
 						(object)KerberosAuthenticator.GetCredentialCaching());
 				}
-				KerberosAuthenticator.SetCredentialCaching(option.P());
+				KerberosAuthenticator.SetCredentialCaching(option.GetBool());
 			}
-			else if(option.H("KerberosCacheExpiration")) {
-				if(option.H()) {
+			else if(option.Matches("KerberosCacheExpiration")) {
+				if(option.IsQuery()) {
 					return string.Concat(
 						(object)KerberosAuthenticator.GetCredentialExpiration());
 				}
-				KerberosAuthenticator.SetCredentialExpiration(option.G());
+				KerberosAuthenticator.SetCredentialExpiration(option.GetInt());
 			}
-			else if(option.H("KerberosReleaseCachedCredentials")) {
+			else if(option.Matches("KerberosReleaseCachedCredentials")) {
 				KerberosAuthenticator.ClearCachedCredentials();
 			}
-			else if(option.H("PreferredDHGroupBits")) {
-				if(option.H()) {
+			else if(option.Matches("PreferredDHGroupBits")) {
+				if(option.IsQuery()) {
 					return string.Concat((object)DhPreferredGroupSize);
 				}
-				DhPreferredGroupSize=AlgorithmNames.NormalizeDhKeySize(option.G());
+				DhPreferredGroupSize=AlgorithmNames.NormalizeDhKeySize(option.GetInt());
 			}
-			else if(option.H("AllowRejectedSignature")) {
-				if(option.H()) {
+			else if(option.Matches("AllowRejectedSignature")) {
+				if(option.IsQuery()) {
 					return string.Concat((object)allowRejectedSignature);
 				}
-				allowRejectedSignature=option.P();
+				allowRejectedSignature=option.GetBool();
 			}
-			else if(option.H("UpdateTerminalSize")&&!option.H()) {
-				string[] parts=ByteUtil.SplitList(option.K(),",");
+			else if(option.Matches("UpdateTerminalSize")&&!option.IsQuery()) {
+				string[] parts=ByteUtil.SplitList(option.GetValue(),",");
 				if(parts.Length==4) {
 					SendWindowChange(GetChannelById(parts[0]),(int)ByteUtil.z(parts[1]),
 						(int)ByteUtil.z(parts[2]),CompareIgnoreCase(parts[3],"true")==0);
 				}
 			}
-			else if(option.H("SignedSSHCert")) {
-				if(option.H()) {
+			else if(option.Matches("SignedSSHCert")) {
+				if(option.IsQuery()) {
 					return signedCert??"";
 				}
-				signedCert=option.K();
+				signedCert=option.GetValue();
 			}
-			else if(option.H("SSHPubKeyAuthSigAlgorithms")) {
-				if(option.H()) {
+			else if(option.Matches("SSHPubKeyAuthSigAlgorithms")) {
+				if(option.IsQuery()) {
 					return this.pubKeyAuthSigAlgorithms??"";
 				}
-				this.pubKeyAuthSigAlgorithms=option.l();
+				this.pubKeyAuthSigAlgorithms=option.GetValue();
 			}
-			else if(option.H("PasswordPrompt")) {
-				if(option.H()) {
+			else if(option.Matches("PasswordPrompt")) {
+				if(option.IsQuery()) {
 					return passwordPrompt;
 				}
-				passwordPrompt=option.K();
+				passwordPrompt=option.GetValue();
 			}
-			else if(option.H("AutoReconnect")) {
-				if(option.H()) {
+			else if(option.Matches("AutoReconnect")) {
+				if(option.IsQuery()) {
 					return string.Concat(
 						(object)autoReconnect);
 				}
-				autoReconnect=option.G();
+				autoReconnect=option.GetInt();
 			}
-			else if(option.H("MaxRetryCount")) {
-				if(option.H()) {
+			else if(option.Matches("MaxRetryCount")) {
+				if(option.IsQuery()) {
 					return string.Concat(
 						(object)maxRetryCount);
 				}
-				maxRetryCount=option.G();
+				maxRetryCount=option.GetInt();
 			}
-			else if(option.H("RetryInterval")) {
-				if(option.H()) {
+			else if(option.Matches("RetryInterval")) {
+				if(option.IsQuery()) {
 					return string.Concat(
 						(object)retryInterval);
 				}
-				retryInterval=option.G();
+				retryInterval=option.GetInt();
 			}
-			else if(option.H("SSHFingerprintHashAlgorithm")) {
-				if(option.H()) {
+			else if(option.Matches("SSHFingerprintHashAlgorithm")) {
+				if(option.IsQuery()) {
 					return GetCompressionAlgorithms();
 				}
-				this.SetFingerprintHashAlgorithm(option.K());
+				this.SetFingerprintHashAlgorithm(option.GetValue());
 			}
 			else
 				return base.ReadOption(option);

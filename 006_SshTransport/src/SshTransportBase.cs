@@ -665,245 +665,245 @@ namespace SshTransport
 		/// <returns>Value of the config option as a String, or an empty string when it was set.</returns>
 		protected internal override String ReadOption(IConnectionOptions option)
 		{
-			if (option.H("X"))
+			if (option.Matches("X"))
 			{
-				if (option.H())
+				if (option.IsQuery())
 				{
 					return this.GetDhPrivateHex();
 				}
-				SetDhPrivateHex(option.K());
+				SetDhPrivateHex(option.GetValue());
 			}
-			else if (option.H("SendLocalKeysAfterRemoteKeys"))
+			else if (option.Matches("SendLocalKeysAfterRemoteKeys"))
 			{
-				if (option.H())
+				if (option.IsQuery())
 				{
 					return String.Concat(this.GetLocalKeysAfterRemote());
 				}
-				this.SetLocalKeysAfterRemote(option.P());
+				this.SetLocalKeysAfterRemote(option.GetBool());
 			}
-			else if (option.H("FailOnBadSSHVersion"))
+			else if (option.Matches("FailOnBadSSHVersion"))
 			{
-				if (option.H())
+				if (option.IsQuery())
 				{
 					return String.Concat(this.FailOnBadVersion);
 				}
-				this.FailOnBadVersion = option.P();
+				this.FailOnBadVersion = option.GetBool();
 			}
-			else if (option.H("SSHVersion"))
+			else if (option.Matches("SSHVersion"))
 			{
-				if (option.H())
+				if (option.IsQuery())
 				{
 					return this.GetSshVersion();
 				}
-				SetSshVersion(option.K());
+				SetSshVersion(option.GetValue());
 			}
-			else if (option.H("KeyRenegotiationThreshold"))
+			else if (option.Matches("KeyRenegotiationThreshold"))
 			{
-				if (option.H())
+				if (option.IsQuery())
 				{
 					return String.Concat(GetRekeyThreshold());
 				}
-				this.SetRekeyThreshold(option.E());
+				this.SetRekeyThreshold(option.GetLong());
 			}
-			else if (option.H("MaxWindowSize"))
+			else if (option.Matches("MaxWindowSize"))
 			{
-				if (option.H())
+				if (option.IsQuery())
 				{
 					return String.Concat(maxWindowSize);
 				}
-				maxWindowSize = option.G();
+				maxWindowSize = option.GetInt();
 			}
-			else if (option.H("MaxPacketSize"))
+			else if (option.Matches("MaxPacketSize"))
 			{
-				if (option.H())
+				if (option.IsQuery())
 				{
 					return String.Concat(maxPacketSize);
 				}
-				maxPacketSize = option.G();
+				maxPacketSize = option.GetInt();
 			}
-			else if (option.H("SSHKeyRenegotiate") && option.H())
+			else if (option.Matches("SSHKeyRenegotiate") && option.IsQuery())
 			{
 				StartKeyExchange();
 			}
-			else if (option.H("SSHEncryptionAlgorithms"))
+			else if (option.Matches("SSHEncryptionAlgorithms"))
 			{
-				if (option.H())
+				if (option.IsQuery())
 				{
 					return this.GetEncryptionAlgorithms();
 				}
-				this.SetEncryptionAlgorithms(option.K());
+				this.SetEncryptionAlgorithms(option.GetValue());
 			}
-			else if (option.H("SSHMacAlgorithms"))
+			else if (option.Matches("SSHMacAlgorithms"))
 			{
-				if (option.H())
+				if (option.IsQuery())
 				{
 					return this.GetMacAlgorithms();
 				}
-				this.SetMacAlgorithms(option.K());
+				this.SetMacAlgorithms(option.GetValue());
 			}
-			else if (option.H("SSHCompressionAlgorithms"))
+			else if (option.Matches("SSHCompressionAlgorithms"))
 			{
-				if (option.H())
+				if (option.IsQuery())
 				{
 					return GetCompressionAlgorithms();
 				}
-				SetCompressionAlgorithms(option.K());
+				SetCompressionAlgorithms(option.GetValue());
 			}
-			else if (option.H("SSHKeyExchangeAlgorithms"))
+			else if (option.Matches("SSHKeyExchangeAlgorithms"))
 			{
-				if (option.H())
+				if (option.IsQuery())
 				{
 					return this.GetKexAlgorithms();
 				}
-				this.SetKexAlgorithms(option.K());
+				this.SetKexAlgorithms(option.GetValue());
 			}
-			else if (option.H("SSHPublicKeyAlgorithms"))
+			else if (option.Matches("SSHPublicKeyAlgorithms"))
 			{
-				if (option.H())
+				if (option.IsQuery())
 				{
 					return GetHostKeyAlgorithms();
 				}
-				SetHostKeyAlgorithms(option.K());
+				SetHostKeyAlgorithms(option.GetValue());
 			}
-			else if (option.H("PuttyCompatible"))
+			else if (option.Matches("PuttyCompatible"))
 			{
-				if (option.H())
+				if (option.IsQuery())
 				{
 					return String.Concat(puttyCompatible);
 				}
-				puttyCompatible = option.P();
+				puttyCompatible = option.GetBool();
 			}
-			else if (option.H("OpenSSHCompatible"))
+			else if (option.Matches("OpenSSHCompatible"))
 			{
-				if (option.H())
+				if (option.IsQuery())
 				{
 					return String.Concat(openSshCompatible);
 				}
-				openSshCompatible = option.P();
+				openSshCompatible = option.GetBool();
 			}
-			else if (option.H("LogSSHPackets"))
+			else if (option.Matches("LogSSHPackets"))
 			{
-				if (option.H())
+				if (option.IsQuery())
 				{
 					return String.Concat(logPackets);
 				}
-				logPackets = option.P();
+				logPackets = option.GetBool();
 			}
-			else if (option.H("LogSSHPacketsBytes"))
+			else if (option.Matches("LogSSHPacketsBytes"))
 			{
-				if (option.H())
+				if (option.IsQuery())
 				{
 					return String.Concat(logPacketBytes);
 				}
-				logPacketBytes = option.P();
+				logPacketBytes = option.GetBool();
 			}
-			else if (option.H("LogSFTPPackets"))
+			else if (option.Matches("LogSFTPPackets"))
 			{
-				if (option.H())
+				if (option.IsQuery())
 				{
 					return String.Concat(logSftpPackets);
 				}
-				logSftpPackets = option.P();
+				logSftpPackets = option.GetBool();
 			}
-			else if (option.H("LogDebug"))
+			else if (option.Matches("LogDebug"))
 			{
-				if (option.H())
+				if (option.IsQuery())
 				{
 					return String.Concat(logDebug);
 				}
-				logDebug = option.P();
+				logDebug = option.GetBool();
 			}
-			else if (option.H("ExpectRawSignature"))
+			else if (option.Matches("ExpectRawSignature"))
 			{
-				if (option.H())
+				if (option.IsQuery())
 				{
 					return String.Concat(expectRawSignature);
 				}
-				expectRawSignature = option.P();
+				expectRawSignature = option.GetBool();
 			}
-			else if (option.H("UseBugCompatibleHMAC"))
+			else if (option.Matches("UseBugCompatibleHMAC"))
 			{
-				if (option.H())
+				if (option.IsQuery())
 				{
 					return String.Concat(useBugCompatibleHmac);
 				}
-				useBugCompatibleHmac = option.P();
+				useBugCompatibleHmac = option.GetBool();
 			}
-			else if (option.H("SSHHostIP") && option.H())
+			else if (option.Matches("SSHHostIP") && option.IsQuery())
 			{
 				return GetRemoteAddress();
 			}
-			else if (option.H("SendEOFBeforeCloseChannel"))
+			else if (option.Matches("SendEOFBeforeCloseChannel"))
 			{
-				if (option.H())
+				if (option.IsQuery())
 				{
 					return String.Concat(sendEofBeforeClose);
 				}
-				sendEofBeforeClose = option.P();
+				sendEofBeforeClose = option.GetBool();
 			}
-			else if (option.H("IgnoreInvalidPackets"))
+			else if (option.Matches("IgnoreInvalidPackets"))
 			{
-				if (option.H())
+				if (option.IsQuery())
 				{
 					return String.Concat(ignoreInvalidPackets);
 				}
-				ignoreInvalidPackets = option.P();
+				ignoreInvalidPackets = option.GetBool();
 			}
-			else if (option.H("RecordLength") && !ByteUtil.IsNullOrEmpty(option.U()))
+			else if (option.Matches("RecordLength") && !ByteUtil.IsNullOrEmpty(option.GetIndex()))
 			{
-				if (option.H())
+				if (option.IsQuery())
 				{
-					return String.Concat(GetChannelById(option.U()).GetPendingLength());
+					return String.Concat(GetChannelById(option.GetIndex()).GetPendingLength());
 				}
-				GetChannelById(option.U()).SetPendingLength(option.G());
+				GetChannelById(option.GetIndex()).SetPendingLength(option.GetInt());
 			}
-			else if (option.H("SSHKeepAliveInterval"))
+			else if (option.Matches("SSHKeepAliveInterval"))
 			{
-				if (option.H())
+				if (option.IsQuery())
 				{
 					return String.Concat(keepAliveInterval);
 				}
-				keepAliveInterval = option.G();
+				keepAliveInterval = option.GetInt();
 			}
-			else if (option.H("SSHKeepAliveCountMax"))
+			else if (option.Matches("SSHKeepAliveCountMax"))
 			{
-				if (option.H())
+				if (option.IsQuery())
 				{
 					return String.Concat(keepAliveCountMax);
 				}
-				keepAliveCountMax = option.G();
+				keepAliveCountMax = option.GetInt();
 			}
-			else if (option.H("MaxChannelCount"))
+			else if (option.Matches("MaxChannelCount"))
 			{
-				if (option.H())
+				if (option.IsQuery())
 				{
 					return String.Concat(maxChannelCount);
 				}
-				maxChannelCount = option.G();
+				maxChannelCount = option.GetInt();
 			}
-			else if (option.H("DefaultChannelIdleTimeout"))
+			else if (option.Matches("DefaultChannelIdleTimeout"))
 			{
-				if (option.H())
+				if (option.IsQuery())
 				{
 					return String.Concat(defaultChannelIdleTimeout);
 				}
-				defaultChannelIdleTimeout = option.G();
+				defaultChannelIdleTimeout = option.GetInt();
 			}
-			else if (option.H("AcceptData") && !ByteUtil.IsNullOrEmpty(option.U()))
+			else if (option.Matches("AcceptData") && !ByteUtil.IsNullOrEmpty(option.GetIndex()))
 			{
-				if (option.H())
+				if (option.IsQuery())
 				{
-					return String.Concat(GetChannelById(option.U()).IsReceiveEnabled());
+					return String.Concat(GetChannelById(option.GetIndex()).IsReceiveEnabled());
 				}
-				GetChannelById(option.U()).SetReceiveEnabled(option.P());
+				GetChannelById(option.GetIndex()).SetReceiveEnabled(option.GetBool());
 			}
-			else if (option.H("SSHVersionPattern"))
+			else if (option.Matches("SSHVersionPattern"))
 			{
-				if (option.H())
+				if (option.IsQuery())
 				{
 					return versionPattern;
 				}
-				versionPattern = option.l();
+				versionPattern = option.GetValue();
 			}
 			else
 			{

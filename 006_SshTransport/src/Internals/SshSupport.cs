@@ -198,20 +198,19 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// One "Name=Value" configuration setting as the SSH classes read it: H(name) matches the name
-	/// (without an index in brackets), H() tells a query (no '=') from a setting, K and l give the
-	/// value, P as true/false, G as a number, E as a long, U the index in brackets.
+	/// One "Name=Value" configuration setting as the SSH classes read it: Matches(name) matches the name
+	/// (without an index in brackets), IsQuery() tells a query (no '=') from a setting, GetValue gives the
+	/// value, GetBool as true/false, GetInt as a number, GetLong as a long, GetIndex the index in brackets.
 	/// </summary>
 	internal interface IConnectionOptions
 	{
-		bool H(string name);
-		bool H();
-		string K();
-		string l();
-		bool P();
-		int G();
-		long E();
-		string U();
+		bool Matches(string name);
+		bool IsQuery();
+		string GetValue();
+		bool GetBool();
+		int GetInt();
+		long GetLong();
+		string GetIndex();
 	}
 
 	internal sealed class ConnectionOption : IConnectionOptions
@@ -234,14 +233,13 @@ namespace SshTransport
 			name = key;
 		}
 
-		public bool H(string optionName) { return string.Equals(name, optionName, StringComparison.OrdinalIgnoreCase); }
-		public bool H() { return value == null; }
-		public string K() { return value ?? ""; }
-		public string l() { return K(); }
-		public bool P() { return SecurityHelpers.ParseBool(value, false); }
-		public int G() { return SecurityHelpers.ParseInt(value, 0); }
-		public long E() { long result; return long.TryParse(K().Trim(), out result) ? result : 0; }
-		public string U() { return index; }
+		public bool Matches(string optionName) { return string.Equals(name, optionName, StringComparison.OrdinalIgnoreCase); }
+		public bool IsQuery() { return value == null; }
+		public string GetValue() { return value ?? ""; }
+		public bool GetBool() { return SecurityHelpers.ParseBool(value, false); }
+		public int GetInt() { return SecurityHelpers.ParseInt(value, 0); }
+		public long GetLong() { long result; return long.TryParse(GetValue().Trim(), out result) ? result : 0; }
+		public string GetIndex() { return index; }
 	}
 
 	/// <summary>
