@@ -233,7 +233,7 @@ namespace SshTransport {
 				catch(Exception ex) {
 					this.retryCount++;
 					if(ex is SshException) {
-						if(((SshException)ex).G()==301) {
+						if(((SshException)ex).GetErrorCode()==301) {
 							reconnectEnabled=false;
 							this.retryCount=0;
 						}

@@ -1161,7 +1161,7 @@ namespace SshTransport
 				catch (Exception sendError)
 				{
 					error = sendError;
-					if ((error is SshException) && (((SshException) error).G() == 135))
+					if ((error is SshException) && (((SshException) error).GetErrorCode() == 135))
 					{
 						blockedError = (SshException) error;
 					}
@@ -1741,7 +1741,7 @@ namespace SshTransport
 				}
 				catch (SshException error)
 				{
-					if (error.G() == 135)
+					if (error.GetErrorCode() == 135)
 					{
 						channel.ConsumeRemoteWindow(chunk);
 						channel.SetExitStatus(channel.GetExitStatus() + chunk);
@@ -1749,12 +1749,12 @@ namespace SshTransport
 					}
 					else
 					{
-						if (error.G() == 1133)
+						if (error.GetErrorCode() == 1133)
 						{
 							channel.SetPendingRequests(channel.GetPendingRequests() | 2);
 							throw new SshException(135, "Operation would block");
 						}
-						if (error.G() == 1130)
+						if (error.GetErrorCode() == 1130)
 						{
 							channel.SetPendingRequests(channel.GetPendingRequests() | 4);
 							throw new SshException(135, "Operation would block.");
@@ -1780,7 +1780,7 @@ namespace SshTransport
 			{
 				System.Collections.IEnumerator keys;
 				SshSessionChannel channel;
-				if (error.G() == 135)
+				if (error.GetErrorCode() == 135)
 				{
 					keys = CollectionUtil.GetKeys(Channels);
 					while (keys.MoveNext())
@@ -3196,7 +3196,7 @@ namespace SshTransport
 				}
 				catch (SshException error)
 				{
-					if (error.G() == 135)
+					if (error.GetErrorCode() == 135)
 					{
 						throw new SshException(1130, "operation would block");
 					}
@@ -3218,7 +3218,7 @@ namespace SshTransport
 			}
 			catch (SshException error)
 			{
-				if (error.G() == 135)
+				if (error.GetErrorCode() == 135)
 				{
 					return;
 				}

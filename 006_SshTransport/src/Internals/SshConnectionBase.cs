@@ -309,7 +309,7 @@ namespace SshTransport
 		// errors
 
 		/// <summary>Reports an error that leaves the connection open.</summary>
-		public void ReportError(SshException error) { OnErrorMessage(error.G(), error.Message); }
+		public void ReportError(SshException error) { OnErrorMessage(error.GetErrorCode(), error.Message); }
 
 		public void ReportError(int code, string message) { OnErrorMessage(code, message); }
 
@@ -317,7 +317,7 @@ namespace SshTransport
 		public void CloseOnError(SshException error)
 		{
 			closeError = error;
-			OnErrorMessage(error.G(), error.Message);
+			OnErrorMessage(error.GetErrorCode(), error.Message);
 			SetSocketConnected(false, false);
 		}
 

@@ -167,7 +167,7 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// Error of the SSH layer with its code (G); GetCode and GetMessage give the code and message of
+	/// Error of the SSH layer with its code (GetErrorCode); GetCode and GetMessage give the code and message of
 	/// any exception.
 	/// </summary>
 	internal class SshException : Exception
@@ -178,7 +178,7 @@ namespace SshTransport
 		public SshException(Exception cause) : this(cause, GetCode(cause), GetMessage(cause)) { }
 		public SshException(Exception cause, int code, string message) : base(message, cause) { this.code = code; }
 
-		public int G() { return code; }
+		public int GetErrorCode() { return code; }
 
 		public static int GetCode(Exception error) { return error is SshException ? ((SshException)error).code : 1000; }
 		public static string GetMessage(Exception error) { return error == null ? "" : error.Message; }
