@@ -753,10 +753,10 @@ namespace SshTransport {
 				"Authenticating user for service "+
 				"\""+serviceName+"\".");
 			SshPacket request=SshTransportBase.CreatePacket(50);
-			request.X(userName,"UTF-8");
-			request.X(serviceName,"US-ASCII");
+			request.WriteString(userName,"UTF-8");
+			request.WriteString(serviceName,"US-ASCII");
 			if(useNone) {
-				request.X("none","US-ASCII");
+				request.WriteString("none","US-ASCII");
 			}
 			else {
 				request.WriteString("");
@@ -802,20 +802,20 @@ namespace SshTransport {
 				methodList=ByteUtil.SplitList(methods,",");
 				methodName="Anonymous";
 				request=SshTransportBase.CreatePacket(50);
-				request.X(userName,"UTF-8");
-				request.X(serviceName,"US-ASCII");
+				request.WriteString(userName,"UTF-8");
+				request.WriteString(serviceName,"US-ASCII");
 				if(this.GetAuthStage()==6) {
 					Log(
 						"Attempting custom authentication.");
 					do {
 						prompt=new string[1];
 						prompt[0]=
-							this.BytesToString(reply.O());
+							this.BytesToString(reply.ToArray());
 						NotifyAuthMethods(prompt);
 						request=new SshPacket();
 						request.WriteUInt32(0);
-						request.JE(0);
-						request.r(this.StringToBytes(prompt[0]));
+						request.WriteByte(0);
+						request.WriteBytes(this.StringToBytes(prompt[0]));
 						reply=this.SendAndAwaitReply(request,SshConstants.k);
 					} while(SshTransportBase.GetMessageType(reply)!=52&&
 							SshTransportBase.GetMessageType(reply)!=51);
@@ -840,23 +840,23 @@ namespace SshTransport {
 						keyAlgorithm=SelectSigningAlgorithm();
 						publicKey=base.GetHostKeyForAlgorithm(keyAlgorithm);
 					}
-					request.X("publickey","US-ASCII");
+					request.WriteString("publickey","US-ASCII");
 					request.WriteBoolean(false);
 					request.WriteString(keyAlgorithm);
 					request.WriteBinaryString(publicKey);
 					reply=this.SendAndAwaitReply(request,new byte[]{60,51,52});
 					if(SshTransportBase.GetMessageType(reply)==60) {
 						request=SshTransportBase.CreatePacket(50);
-						request.X(userName,"UTF-8");
-						request.X(serviceName,"US-ASCII");
-						request.X("publickey","US-ASCII");
+						request.WriteString(userName,"UTF-8");
+						request.WriteString(serviceName,"US-ASCII");
+						request.WriteString("publickey","US-ASCII");
 						request.WriteBoolean(true);
 						request.WriteString(keyAlgorithm);
 						request.WriteBinaryString(publicKey);
 						signedData=new SshPacket();
 						signedData.WriteBinaryString(GetSessionId());
-						signedData.r(request.S(5));
-						SignData(request,signedData.O(),
+						signedData.WriteBytes(request.GetBytesFrom(5));
+						SignData(request,signedData.ToArray(),
 							keyAlgorithm);
 						reply=this.SendAndAwaitReply(request,new byte[]{52,51});
 						if(SshTransportBase.GetMessageType(reply)==51&&allowRejectedSignature) {
@@ -872,7 +872,7 @@ namespace SshTransport {
 					methodName="GSS-API with MIC";
 					Log(
 						"Attempting GSS-API with MIC authentication.");
-					request.X("gssapi-with-mic","US-ASCII");
+					request.WriteString("gssapi-with-mic","US-ASCII");
 					kerberos=new KerberosAuthenticator();
 					try {
 						mechanisms=AlgorithmNames.GetGssMechanisms(GetGssapiMechanism());
@@ -924,9 +924,9 @@ namespace SshTransport {
 							}
 							micData=new SshPacket();
 							micData.WriteBinaryString(GetSessionId());
-							micData.Jf(50);
-							micData.X(userName,"UTF-8");
-							micData.X(serviceName,"US-ASCII");
+							micData.WriteByte(50);
+							micData.WriteString(userName,"UTF-8");
+							micData.WriteString(serviceName,"US-ASCII");
 							micData.WriteString("gssapi-with-mic");
 							kerberos.AcquireCredentials(servicePrincipal,false);
 							serverToken=(null);
@@ -962,7 +962,7 @@ namespace SshTransport {
 								"Authenticating with username "+
 								"'"+kerberos.GetUserName()+"'.");
 							Log("Signing GSSAPI MIC packet.");
-							mic=kerberos.SignData(micData.O());
+							mic=kerberos.SignData(micData.ToArray());
 							request=SshTransportBase.CreatePacket(66);
 							request.WriteBinaryString(mic);
 							reply=this.SendAndAwaitReply(request,new byte[]{52,51,64});
@@ -980,9 +980,9 @@ namespace SshTransport {
 					methodName="Password";
 					Log(
 						"Attempting password authentication.");
-					request.X("password","US-ASCII");
+					request.WriteString("password","US-ASCII");
 					request.WriteBoolean(false);
-					request.X(password,"UTF-8");
+					request.WriteString(password,"UTF-8");
 					reply=this.SendAndAwaitReply(request,new byte[]{52,51,60});
 					if(SshTransportBase.GetMessageType(reply)==60) {
 						Log("SSHHost has requested that the user "+
@@ -997,12 +997,12 @@ namespace SshTransport {
 						}
 						Log("Requesting new user password.");
 						request=SshTransportBase.CreatePacket(50);
-						request.X(userName,"UTF-8");
-						request.X(serviceName,"US-ASCII");
-						request.X("password","US-ASCII");
+						request.WriteString(userName,"UTF-8");
+						request.WriteString(serviceName,"US-ASCII");
+						request.WriteString("password","US-ASCII");
 						request.WriteBoolean(true);
-						request.X(password,"UTF-8");
-						request.X(newPassword[0],"UTF-8");
+						request.WriteString(password,"UTF-8");
+						request.WriteString(newPassword[0],"UTF-8");
 						reply=this.SendAndAwaitReply(
 							request,new byte[]{52,51});
 						if(SshTransportBase.GetMessageType(reply)!=51) {
@@ -1019,7 +1019,7 @@ namespace SshTransport {
 					Log(
 						"Attempting keyboard-interactive "+
 						"authentication.");
-					request.X("keyboard-interactive","US-ASCII");
+					request.WriteString("keyboard-interactive","US-ASCII");
 					request.WriteString("");
 					request.WriteString("");
 					reply=this.SendAndAwaitReply(request,
@@ -1041,7 +1041,7 @@ namespace SshTransport {
 							for(i=0;i<promptCount;i++) {
 								promptText=reply.ReadString();
 								echo=
-									reply.E();
+									reply.ReadBoolean();
 								if(WildcardMatcher.Matches(
 										promptText.ToLower().Trim(),
 										passwordPrompt.ToLower())) {
@@ -1072,7 +1072,7 @@ namespace SshTransport {
 				}
 				if(SshTransportBase.GetMessageType(reply)==51) {
 					methods=reply.ReadString();
-					partialSuccess=reply.E();
+					partialSuccess=reply.ReadBoolean();
 					if(!partialSuccess) {
 						message=
 							methodName+" authentication failed. The following "+
@@ -1160,7 +1160,7 @@ namespace SshTransport {
 		}
 		private bool PrincipalsContain(byte[] principals,string host) {
 			SshPacket names=new SshPacket(principals);
-			while(host!=null&&names.r()>0) {
+			while(host!=null&&names.GetRemaining()>0) {
 				if(string.Equals(names.ReadString(),host,StringComparison.OrdinalIgnoreCase)) {
 					return true;
 				}
@@ -1213,8 +1213,8 @@ namespace SshTransport {
 					CollectionUtil.Put(result,"Result","False");
 				}
 				else {
-					int signedLength=reader.i();
-					reader.y();
+					int signedLength=reader.GetPosition();
+					reader.Rewind();
 					byte[] signedBytes=reader.ReadBytes(signedLength);
 					byte[] signatureBlob=reader.ReadBinaryString();
 					keyReader=new SshPacket(signatureBlob);
@@ -1235,7 +1235,7 @@ namespace SshTransport {
 				hostKeyPacket.WriteString("ssh-rsa");
 				hostKeyPacket.WriteBinaryString(exponent);
 				hostKeyPacket.WriteBinaryString(modulus);
-				CollectionUtil.Put(result,"HostKey",hostKeyPacket.O());
+				CollectionUtil.Put(result,"HostKey",hostKeyPacket.ToArray());
 				CollectionUtil.Put(result,"CAKey",signatureKey);
 			}
 			catch(Exception ex) {
@@ -1347,13 +1347,13 @@ namespace SshTransport {
 		protected internal override void HandleChannelRequest(
 			SshSessionChannel channel,string requestType,SshPacket packet,bool[] handled) {
 			if(eventSink!=(null)) {
-				eventSink.OnChannelRequest(channel.GetChannelArgs(),requestType,packet.O(),handled);
+				eventSink.OnChannelRequest(channel.GetChannelArgs(),requestType,packet.ToArray(),handled);
 			}
 		}
 		protected internal override void HandleUnknownRequest(
 			SshSessionChannel channel,string requestType,SshPacket packet) {
 			if(eventSink!=(null)) {
-				eventSink.OnUnknownRequest(channel.GetChannelArgs(),requestType,packet.O());
+				eventSink.OnUnknownRequest(channel.GetChannelArgs(),requestType,packet.ToArray());
 			}
 		}
 		protected internal override void OnChannelWritable(SshSessionChannel channel) {

@@ -34,9 +34,9 @@ internal sealed class SshSessionChannel : ChannelBase {
           data = pendingBuffer.j();
           pendingBuffer.G();
         }
-        buffer.T();
+        buffer.Clear();
         buffer.WriteBinaryString(data);
-        buffer.y();
+        buffer.Rewind();
         if (this.transport != null) {
           this.transport.OnChannelData(this, buffer);
         }

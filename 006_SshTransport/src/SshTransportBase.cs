@@ -962,8 +962,8 @@ namespace SshTransport
 		{
 			SshPacket packet = new SshPacket();
 			packet.WriteUInt32(0);
-			packet.JE(0);
-			packet.Jf(messageType);
+			packet.WriteByte(0);
+			packet.WriteByte(messageType);
 			SshPacket retVal = packet;
 			return retVal;
 		}
@@ -1044,7 +1044,7 @@ namespace SshTransport
 			LogPacket(packet, true);
 
 			output = null;
-			payloadLength = packet.n();
+			payloadLength = packet.GetLength();
 
 			totalLength = 0;
 			paddingLength = 0;
@@ -1060,7 +1060,7 @@ namespace SshTransport
 						compressedLength += ZlibHeader.Length;
 						compressorInitialized = true;
 					}
-					rawData = packet.S();
+					rawData = packet.GetBuffer();
 					compressor.SetInput(rawData, 5, payloadLength - 5);
 					do
 					{
@@ -1084,7 +1084,7 @@ namespace SshTransport
 					}
 					else
 					{
-						packet.O(5, payloadLength - 5, output, 5);
+						packet.CopyTo(5, payloadLength - 5, output, 5);
 					}
 					CryptoUtil.FillRandom(output, totalLength - paddingLength - 16, paddingLength);
 					((PacketCipher) outgoingCipher).ProcessPacket(OutgoingNonce, output, 0, output.Length, output, 0);
@@ -1102,7 +1102,7 @@ namespace SshTransport
 					}
 					else
 					{
-						packet.O(5, payloadLength - 5, output, 5);
+						packet.CopyTo(5, payloadLength - 5, output, 5);
 					}
 					CryptoUtil.FillRandom(output, totalLength - paddingLength, paddingLength);
 					if (outgoingMac != null)
@@ -1555,7 +1555,7 @@ namespace SshTransport
 						half = signature.Length / 2;
 						ecWriter.WriteBinaryString(CryptoUtil.ToMpint(ByteUtil.CopyRange(signature, 0, half)));
 						ecWriter.WriteBinaryString(CryptoUtil.ToMpint(ByteUtil.CopyRange(signature, half, half)));
-						signature = ecWriter.O();
+						signature = ecWriter.ToArray();
 					}
 				}
 				catch (KeyOperationException keyError)
@@ -1648,7 +1648,7 @@ namespace SshTransport
 		{
 			SshPacket packet = CreatePacket(94);
 			packet.WriteUInt32(channel.GetRemoteId());
-			packet.j(data, offset, count);
+			packet.WriteBinaryString(data, offset, count);
 			SendPacket(packet);
 			channel.ConsumeRemoteWindow(count);
 			if (channel.GetChannelFlags() > 0)
@@ -1734,7 +1734,7 @@ namespace SshTransport
 				chunk = channel.ComputeSendSize(count - channel.GetExitStatus(), maxPacketSize);
 				packet = CreatePacket(94);
 				packet.WriteUInt32(channel.GetRemoteId());
-				packet.j(data, offset + channel.GetExitStatus(), chunk);
+				packet.WriteBinaryString(data, offset + channel.GetExitStatus(), chunk);
 				try
 				{
 					SendPacketCore(packet, false, true);
@@ -1997,7 +1997,7 @@ namespace SshTransport
 			packet.WriteBoolean(false);
 			packet.WriteBinaryString(SshConstants.k);
 			// Save value for future exchange computations
-			SendRaw(packet.S(5));
+			SendRaw(packet.GetBytesFrom(5));
 			KeyExchangeState = 0;
 			Log("Sending local enabled algorithm list.");
 			this.SendPacketEx(packet, true);
@@ -2111,7 +2111,7 @@ namespace SshTransport
 		protected internal virtual void ReadRemoteAlgorithms(SshPacket packet)
 		{
 			Log("Reading remote enabled algorithm list.");
-			StoreRemoteKexInit(packet.O());
+			StoreRemoteKexInit(packet.ToArray());
 			packet.ReadBytes(16);
 			String[] remoteKex = ByteUtil.SplitList(packet.ReadString(), ",");
 			String[] remoteHostKeys = ByteUtil.SplitList(packet.ReadString(), ",");
@@ -2144,7 +2144,7 @@ namespace SshTransport
 			packet.ReadString();
 			// a guessed packet follows: the guess is wrong unless both first choices were selected
 			KexGuessWrong = false;
-			bool guessFollows = packet.E();
+			bool guessFollows = packet.ReadBoolean();
 			if (guessFollows)
 			{
 				if (!(ByteUtil.EqualsIgnoreCase(KeyExchangeAlgorithm, remoteKex[0]) && ByteUtil.EqualsIgnoreCase(ServerHostKeyAlgorithm, remoteHostKeys[0])))
@@ -2275,7 +2275,7 @@ namespace SshTransport
 			}
 			try
 			{
-				ExchangeHash = this.ExchangeHashAlgorithm.ComputeHash(data.O());
+				ExchangeHash = this.ExchangeHashAlgorithm.ComputeHash(data.ToArray());
 			}
 			catch (System.Security.Cryptography.CryptographicException cryptoError)
 			{
@@ -2352,19 +2352,19 @@ namespace SshTransport
 				// HASH(K || H || letter || session_id)
 				data = new SshPacket();
 				data.WriteBinaryString(secret);
-				data.r(hash);
-				data.Jf((byte) letter);
-				data.r(SessionId);
-				digest = this.ExchangeHashAlgorithm.ComputeHash(data.O());
+				data.WriteBytes(hash);
+				data.WriteByte((byte) letter);
+				data.WriteBytes(SessionId);
+				digest = this.ExchangeHashAlgorithm.ComputeHash(data.ToArray());
 				filled = System.Math.Min(digest.Length, length);
 				BufferCopy.Copy(digest, 0, key, 0, filled);
 				while (filled < key.Length)
 				{
 					data = new SshPacket();
 					data.WriteBinaryString(secret);
-					data.r(hash);
-					data.X(key, 0, filled);
-					digest = this.ExchangeHashAlgorithm.ComputeHash(data.O());
+					data.WriteBytes(hash);
+					data.WriteBytes(key, 0, filled);
+					digest = this.ExchangeHashAlgorithm.ComputeHash(data.ToArray());
 					BufferCopy.Copy(digest, 0, key, filled, System.Math.Min(length - filled, digest.Length));
 					filled += digest.Length;
 				}
@@ -2792,7 +2792,7 @@ namespace SshTransport
 				blob.WriteBinaryString(new BigNumber(1, dsaParameters.G).P());
 				blob.WriteBinaryString(new BigNumber(1, dsaParameters.Y).P());
 			}
-			result = blob.O();
+			result = blob.ToArray();
 			return result;
 		}
 
@@ -2953,7 +2953,7 @@ namespace SshTransport
 			int remoteId = packet.ReadUInt32();
 			long remoteWindow = packet.ReadUInt32();
 			int remoteMaxPacket = packet.ReadUInt32();
-			byte[] data = packet.w(packet.i(), packet.n() - packet.i());
+			byte[] data = packet.GetBytes(packet.GetPosition(), packet.GetLength() - packet.GetPosition());
 			bool[] accept = new bool[1];
 			AllowChannelOpen(String.Concat(index), channelType, data, accept);
 			if (!accept[0])
@@ -3028,7 +3028,7 @@ namespace SshTransport
 				channel = (SshSessionChannel) CollectionUtil.Get(Channels, channelId);
 				if (consumeWindow)
 				{
-					int length = packet.n();
+					int length = packet.GetLength();
 					channel.ConsumeLocalWindow(length);
 					if (channel.GetLocalWindow() <= 0)
 					{
@@ -3130,7 +3130,7 @@ namespace SshTransport
 		/// </returns>
 		public static int GetMessageType(SshPacket packet)
 		{
-			int retVal = packet.E(0);
+			int retVal = packet.GetByteAt(0);
 			return retVal;
 		}
 
@@ -3330,9 +3330,9 @@ namespace SshTransport
 				case 80:
 				{
 					// SSH_MSG_GLOBAL_REQUEST
-					int position = packet.i();
+					int position = packet.GetPosition();
 					String requestName = packet.ReadString();
-					bool wantReply = packet.E();
+					bool wantReply = packet.ReadBoolean();
 					if (ByteUtil.EqualsIgnoreCase(requestName, "keepalive@openssh.com"))
 					{
 						if (wantReply)
@@ -3342,7 +3342,7 @@ namespace SshTransport
 						}
 						break;
 					}
-					packet.b(position);
+					packet.SetPosition(position);
 					return false;
 				}
 				case 90:
@@ -3452,7 +3452,7 @@ namespace SshTransport
 						break;
 					}
 					String requestName = packet.ReadString();
-					bool wantReply = packet.E();
+					bool wantReply = packet.ReadBoolean();
 					bool[] success = new bool[1];
 					bool isKeepAlive = ByteUtil.EqualsIgnoreCase(requestName, "keepalive@openssh.com");
 					if (puttyCompatible && ByteUtil.EqualsIgnoreCase(requestName, "winadj@putty.projects.tartarus.org"))
@@ -3760,7 +3760,7 @@ namespace SshTransport
 
 						// load the SSH packet and act on it
 						packet = new SshPacket(payload);
-						packet.b();
+						packet.SkipMessageType();
 						LogPacket(packet, false);
 
 						if (!ProcessMessage(packet))
@@ -3830,13 +3830,13 @@ namespace SshTransport
 
 			SshPacket reader = new SshPacket(copy);
 			reader.ReadBytes(start);
-			reader.b();
+			reader.SkipMessageType();
 			reader.ReadString();
 			reader.ReadString();
 			String method;
 			int length;
 			byte[] result;
-			if (reader.r() != 0)
+			if (reader.GetRemaining() != 0)
 			{
 				method = reader.ReadString();
 				if (!method.Equals("password"))
@@ -3845,11 +3845,11 @@ namespace SshTransport
 				}
 				else
 				{
-					reader.E();
+					reader.ReadBoolean();
 					length = reader.ReadUInt32();
 					for (int index = 0; index < length; index++)
 					{
-						copy[reader.i() + index] = (byte) 42;
+						copy[reader.GetPosition() + index] = (byte) 42;
 					}
 					result = copy;
 				}
@@ -3884,8 +3884,8 @@ namespace SshTransport
 			line.Append(outgoing ? "Outgoing" : "Incoming");
 			line.Append(" packet type ");
 			start = outgoing ? 5 : 0;
-			data = packet.S();
-			length = packet.n() - start;
+			data = packet.GetBuffer();
+			length = packet.GetLength() - start;
 			paddedLength = length + (16 - length % 16);
 
 			if (MasksPasswords() && data[start] == 50)

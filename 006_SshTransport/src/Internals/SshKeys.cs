@@ -331,7 +331,7 @@ namespace SshTransport
 			packet.WriteString("ssh-rsa");
 			packet.WriteBinaryString(new BigNumber(1, parameters.Exponent).P());
 			packet.WriteBinaryString(new BigNumber(1, parameters.Modulus).P());
-			blob = packet.O();
+			blob = packet.ToArray();
 			publicKey = ReadBlob(blob, out keyType);
 		}
 

@@ -4,10 +4,10 @@ using System.Text;
 namespace SshTransport
 {
 	/// <summary>
-	/// An SSH message in the binary forms of RFC 4251: written at the end (WriteUInt32, JE/Jf byte,
-	/// WriteBoolean, WriteString/X text string, WriteBinaryString/j byte string, r/X raw bytes,
+	/// An SSH message in the binary forms of RFC 4251: written at the end (WriteUInt32, WriteByte,
+	/// WriteBoolean, WriteString text string, WriteBinaryString byte string, WriteBytes raw bytes,
 	/// WriteRandomBytes) and read from a position (ReadUInt32, ReadUnsigned of n bytes, ReadUInt64,
-	/// E boolean, ReadString text string, ReadBinaryString byte string, ReadBytes raw bytes).
+	/// ReadBoolean, ReadString text string, ReadBinaryString byte string, ReadBytes raw bytes).
 	/// Numbers are big-endian; a string is its uint32 length and bytes.
 	/// </summary>
 	internal class SshPacket
@@ -44,9 +44,9 @@ namespace SshTransport
 
 		// writing
 
-		public void Jf(byte value) { Ensure(1); data[length++] = value; }
-		public void JE(int value) { Jf((byte)value); }
-		public void WriteBoolean(bool value) { Jf((byte)(value ? 1 : 0)); }
+		public void WriteByte(byte value) { Ensure(1); data[length++] = value; }
+		public void WriteByte(int value) { WriteByte((byte)value); }
+		public void WriteBoolean(bool value) { WriteByte((byte)(value ? 1 : 0)); }
 
 		public void WriteUInt32(int value)
 		{
@@ -55,44 +55,44 @@ namespace SshTransport
 			length += 4;
 		}
 
-		public void X(byte[] bytes, int offset, int count)
+		public void WriteBytes(byte[] bytes, int offset, int count)
 		{
 			Ensure(count);
 			Array.Copy(bytes, offset, data, length, count);
 			length += count;
 		}
 
-		public void r(byte[] bytes) { X(bytes, 0, bytes.Length); }
+		public void WriteBytes(byte[] bytes) { WriteBytes(bytes, 0, bytes.Length); }
 
-		public void j(byte[] bytes, int offset, int count)
+		public void WriteBinaryString(byte[] bytes, int offset, int count)
 		{
 			WriteUInt32(count);
-			X(bytes, offset, count);
+			WriteBytes(bytes, offset, count);
 		}
 
-		public void WriteBinaryString(byte[] bytes) { j(bytes, 0, bytes.Length); }
-		public void X(string text, string encoding) { WriteBinaryString(Encoding.GetEncoding(encoding).GetBytes(text ?? "")); }
-		public void WriteString(string text) { X(text, "UTF-8"); }
-		public void WriteRandomBytes(int count) { r(CryptoUtil.RandomBytes(count)); }
+		public void WriteBinaryString(byte[] bytes) { WriteBinaryString(bytes, 0, bytes.Length); }
+		public void WriteString(string text, string encoding) { WriteBinaryString(Encoding.GetEncoding(encoding).GetBytes(text ?? "")); }
+		public void WriteString(string text) { WriteString(text, "UTF-8"); }
+		public void WriteRandomBytes(int count) { WriteBytes(CryptoUtil.RandomBytes(count)); }
 
 		// reading
 
-		public int i() { return position; }
-		public void b(int value) { position = value; }
+		public int GetPosition() { return position; }
+		public void SetPosition(int value) { position = value; }
 
 		/// <summary>Steps over the message type.</summary>
-		public void b() { position++; }
+		public void SkipMessageType() { position++; }
 
 		/// <summary>Back to the start.</summary>
-		public void y() { position = 0; }
+		public void Rewind() { position = 0; }
 
 		/// <summary>Bytes left to read.</summary>
-		public int r() { return length - position; }
+		public int GetRemaining() { return length - position; }
 
 		/// <summary>The byte at an index.</summary>
-		public int E(int index) { return data[index]; }
+		public int GetByteAt(int index) { return data[index]; }
 
-		public bool E() { Need(1); return data[position++] != 0; }
+		public bool ReadBoolean() { Need(1); return data[position++] != 0; }
 
 		public long ReadUnsigned(int count)
 		{
@@ -119,13 +119,13 @@ namespace SshTransport
 
 		// the whole
 
-		public int n() { return length; }
-		public void T() { length = 0; position = 0; }
-		public byte[] S() { return data; }
-		public byte[] S(int offset) { return ByteUtil.CopyRange(data, offset, length - offset); }
-		public byte[] O() { return ByteUtil.CopyRange(data, 0, length); }
-		public void O(int offset, int count, byte[] target, int targetOffset) { Array.Copy(data, offset, target, targetOffset, count); }
-		public byte[] w(int offset, int count) { return ByteUtil.CopyRange(data, offset, count); }
+		public int GetLength() { return length; }
+		public void Clear() { length = 0; position = 0; }
+		public byte[] GetBuffer() { return data; }
+		public byte[] GetBytesFrom(int offset) { return ByteUtil.CopyRange(data, offset, length - offset); }
+		public byte[] ToArray() { return ByteUtil.CopyRange(data, 0, length); }
+		public void CopyTo(int offset, int count, byte[] target, int targetOffset) { Array.Copy(data, offset, target, targetOffset, count); }
+		public byte[] GetBytes(int offset, int count) { return ByteUtil.CopyRange(data, offset, count); }
 	}
 
 	/// <summary>
