@@ -241,8 +241,8 @@ namespace SshTransport
         {
             SshDataBuffer buffer = new SshDataBuffer();
             buffer.qM(oid);
-            System.Byte[] digest = ByteUtil.G(1, buffer.pA());
-            System.String name = "gss-" + group + "-" + hash + "-" + ByteUtil.Gr(digest);
+            System.Byte[] digest = ByteUtil.Digest(1, buffer.pA());
+            System.String name = "gss-" + group + "-" + hash + "-" + ByteUtil.ToBase64(digest);
             return name;
         }
 

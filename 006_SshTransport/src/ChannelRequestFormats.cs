@@ -33,13 +33,13 @@ namespace SshTransport
 
         public static System.String BytesToText(System.Byte[] data)
         {
-            System.String text = ByteUtil.GO(ByteUtil.G(8, data));
+            System.String text = ByteUtil.GetUtf8String(ByteUtil.Digest(8, data));
             return text;
         }
 
         public static System.Byte[] TextToBytes(System.String text)
         {
-            System.Byte[] data = ByteUtil.K(8, ByteUtil.Gq(text));
+            System.Byte[] data = ByteUtil.K(8, ByteUtil.GetUtf8Bytes(text));
             return data;
         }
     }

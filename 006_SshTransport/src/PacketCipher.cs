@@ -50,7 +50,7 @@ internal sealed class PacketCipher : ICryptoTransform, IDisposable {
     if (aadDest != null) {
       BufferCopy.Copy(packetLengthBytes, 0, aadDest, aadDestIndex, 4);
     } else {
-      result = ByteUtil.j(packetLengthBytes, 0, 4);
+      result = ByteUtil.ReadBigEndian(packetLengthBytes, 0, 4);
     }
     return result;
   }
@@ -69,7 +69,7 @@ internal sealed class PacketCipher : ICryptoTransform, IDisposable {
         // before it can be used.
         transformedData = new byte[4 + ReadPacketLength(src, index, aad, null, 0) + (cryptoProvider.V()/8)];
       } else {
-        transformedData = new byte[4 + ByteUtil.j(src, index, 4) + (cryptoProvider.V()/8)];
+        transformedData = new byte[4 + ByteUtil.ReadBigEndian(src, index, 4) + (cryptoProvider.V()/8)];
       }
     }
     if (length >= transformedData.Length) {

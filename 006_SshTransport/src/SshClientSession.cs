@@ -633,7 +633,7 @@ namespace SshTransport {
 				}
 				string fingerprint=serverHostKey.f(GetCompressionAlgorithms());
 				if(acceptedFingerprints!=(null)&&acceptedFingerprints.Length>0) {
-					string[] fingerprints=ByteUtil.f(acceptedFingerprints,",",true,false);
+					string[] fingerprints=ByteUtil.Split(acceptedFingerprints,",",true,false);
 					for(int i=0;fingerprints!=null&&
 							i<fingerprints.Length;i++) {
 						accepted[0]|=ByteUtil.EqualsIgnoreCase(fingerprint,fingerprints[i]);
@@ -641,7 +641,7 @@ namespace SshTransport {
 				}
 				if(!accepted[0]) {
 					if(certValid&&caKeyBlob.Length>0&&!ByteUtil.IsNullOrEmpty(caKey)) {
-						if(ByteUtil.q(caKeyBlob,ParsePublicKey(caKey,null))) {
+						if(ByteUtil.BytesEqual(caKeyBlob,ParsePublicKey(caKey,null))) {
 							accepted[0]=true;
 						}
 					}
@@ -701,7 +701,7 @@ namespace SshTransport {
 			if(this.pubKeyAuthSigAlgorithms!=(null)) {
 				list=this.pubKeyAuthSigAlgorithms+list;
 			}
-			string[] algorithms=ByteUtil.f(list,",",true,true);
+			string[] algorithms=ByteUtil.Split(list,",",true,true);
 			for(int i=0;i<algorithms.Length;i++) {
 				string algorithm=algorithms[i].Trim();
 				if((ByteUtil.IsNullOrEmpty(this.pubKeyAuthSigAlgorithms)||
@@ -820,7 +820,7 @@ namespace SshTransport {
 					} while(SshTransportBase.GetMessageType(reply)!=52&&
 							SshTransportBase.GetMessageType(reply)!=51);
 				}
-				else if(ByteUtil.Jr(methodList,"publickey")&&
+				else if(ByteUtil.ContainsIgnoreCase(methodList,"publickey")&&
 						this.GetHostKeyType()!=0&&!attempted[3]) {
 					methodName="Public key";
 					Log("Attempting public key authentication.");
@@ -867,7 +867,7 @@ namespace SshTransport {
 						attempted[3]=true;
 					}
 				}
-				else if(SshConstants.L&&ByteUtil.Jr(methodList,"gssapi-with-mic")&&
+				else if(SshConstants.L&&ByteUtil.ContainsIgnoreCase(methodList,"gssapi-with-mic")&&
 						this.GetAuthStage()==5&&!attempted[5]) {
 					methodName="GSS-API with MIC";
 					Log(
@@ -975,7 +975,7 @@ namespace SshTransport {
 						attempted[5]=true;
 					}
 				}
-				else if(ByteUtil.Jr(methodList,"password")&&
+				else if(ByteUtil.ContainsIgnoreCase(methodList,"password")&&
 						password!=(null)&&password.Length>0&&!attempted[2]) {
 					methodName="Password";
 					Log(
@@ -1013,7 +1013,7 @@ namespace SshTransport {
 						attempted[2]=true;
 					}
 				}
-				else if(ByteUtil.Jr(methodList,"keyboard-interactive")&&
+				else if(ByteUtil.ContainsIgnoreCase(methodList,"keyboard-interactive")&&
 						!attempted[4]) {
 					methodName="Keyboard-Interactive";
 					Log(
@@ -1141,14 +1141,14 @@ namespace SshTransport {
 				if(ByteUtil.IsNullOrEmpty(keyText)) {
 					return SshConstants.k;
 				}
-				parts=ByteUtil.f(keyText," ",true,false);
+				parts=ByteUtil.Split(keyText," ",true,false);
 				if(parts.Length!=3) {
 					return SshConstants.k;
 				}
 				if(algorithm!=null&&algorithm.Length>0) {
 					algorithm[0]=parts[0];
 				}
-				return ByteUtil.c(parts[1]);
+				return ByteUtil.FromBase64(parts[1]);
 			}
 			catch(Exception) { }
 			return SshConstants.k;
@@ -1193,7 +1193,7 @@ namespace SshTransport {
 				string caKeyType=keyReader.ReadString();
 				byte[] caExponent=keyReader.ReadBinaryString();
 				byte[] caModulus=keyReader.ReadBinaryString();
-				long now=ByteUtil.G();
+				long now=ByteUtil.NowMillis();
 				if(now<validAfter||now>validBefore) {
 					object[] parts=new object[5];
 					parts[0]="The server host key is expired.(valid after: ";

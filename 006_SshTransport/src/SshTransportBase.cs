@@ -34,7 +34,7 @@ namespace SshTransport
 		/// </summary>
 		public static bool IsAlgorithmListed(string value, string patterns)
 		{
-			string[] parts = ByteUtil.b(patterns, ",", true);
+			string[] parts = ByteUtil.SplitNonEmpty(patterns, ",", true);
 			for (int index = 0; index < parts.Length; index++)
 			{
 				if (WildcardMatcher.Matches(value, parts[index]))
@@ -462,7 +462,7 @@ namespace SshTransport
 		/// </summary>
 		public void SetCompressionAlgorithms(String value)
 		{
-			this.SetCompressionList(ByteUtil.b(value, ",", true));
+			this.SetCompressionList(ByteUtil.SplitNonEmpty(value, ",", true));
 		}
 
 		/// <summary>
@@ -470,7 +470,7 @@ namespace SshTransport
 		/// </summary>
 		public void SetEncryptionAlgorithms(String value)
 		{
-			SetEncryptionList(ByteUtil.b(value, ",", true));
+			SetEncryptionList(ByteUtil.SplitNonEmpty(value, ",", true));
 		}
 
 		/// <summary>
@@ -478,7 +478,7 @@ namespace SshTransport
 		/// </summary>
 		public void SetKexAlgorithms(String value)
 		{
-			SetKexList(ByteUtil.b(value, ",", true));
+			SetKexList(ByteUtil.SplitNonEmpty(value, ",", true));
 		}
 
 		/// <summary>
@@ -486,7 +486,7 @@ namespace SshTransport
 		/// </summary>
 		public void SetMacAlgorithms(String value)
 		{
-			SetMacList(ByteUtil.b(value, ",", true));
+			SetMacList(ByteUtil.SplitNonEmpty(value, ",", true));
 		}
 
 		/// <summary>
@@ -494,7 +494,7 @@ namespace SshTransport
 		/// </summary>
 		public void SetHostKeyAlgorithms(String value)
 		{
-			SetHostKeyList(ByteUtil.b(value, ",", true));
+			SetHostKeyList(ByteUtil.SplitNonEmpty(value, ",", true));
 		}
 
 		public void SetCompressionList(String[] value)
@@ -1073,10 +1073,10 @@ namespace SshTransport
 				}
 				if (IsOutgoingAead())
 				{
-					totalLength = 4 + ByteUtil.w(System.Math.Max(payloadLength + 4, 16), outgoingBlockSize) + 16;
+					totalLength = 4 + ByteUtil.RoundUpToBlock(System.Math.Max(payloadLength + 4, 16), outgoingBlockSize) + 16;
 					paddingLength = totalLength - payloadLength - 16;
 					output = new byte[totalLength];
-					ByteUtil.w((long) (totalLength - 4 - 16), output, 0, 4);
+					ByteUtil.WriteBigEndian((long) (totalLength - 4 - 16), output, 0, 4);
 					output[4] = (byte) paddingLength;
 					if (compressor != null)
 					{
@@ -1091,10 +1091,10 @@ namespace SshTransport
 				}
 				else
 				{
-					totalLength = ByteUtil.w(System.Math.Max(payloadLength + 4, 16), outgoingBlockSize);
+					totalLength = ByteUtil.RoundUpToBlock(System.Math.Max(payloadLength + 4, 16), outgoingBlockSize);
 					paddingLength = totalLength - payloadLength;
 					output = new byte[totalLength + outgoingMacLength];
-					ByteUtil.w((long) (totalLength - 4), output, 0, 4);
+					ByteUtil.WriteBigEndian((long) (totalLength - 4), output, 0, 4);
 					output[4] = (byte) paddingLength;
 					if (compressor != null)
 					{
@@ -1108,7 +1108,7 @@ namespace SshTransport
 					if (outgoingMac != null)
 					{
 						outgoingMac.Initialize();
-						sequenceBytes = ByteUtil.GL(outSequence);
+						sequenceBytes = ByteUtil.GetInt32Bytes(outSequence);
 						outgoingMac.TransformBlock(sequenceBytes, 0, sequenceBytes.Length, sequenceBytes, 0);
 						outgoingMac.TransformBlock(output, 0, totalLength, output, 0);
 						outgoingMac.TransformFinalBlock(new byte[0], 0, 0);
@@ -2228,7 +2228,7 @@ namespace SshTransport
 			String retVal;
 			if (index > 0)
 			{
-				retVal = ByteUtil.JU(identification, index);
+				retVal = ByteUtil.SubstringFrom(identification, index);
 			}
 			else
 			{
@@ -2418,7 +2418,7 @@ namespace SshTransport
 				else
 				{
 					macParts = ByteUtil.SplitList(macName, "-");
-					macAlgorithm = ByteUtil.r("", macParts, 0, 2);
+					macAlgorithm = ByteUtil.JoinRange("", macParts, 0, 2);
 					if (macAlgorithm.Equals("hmacsha2"))
 					{
 						if (macParts.Length < 3)
@@ -2509,11 +2509,11 @@ namespace SshTransport
 				}
 				if (direction == 0)
 				{
-					IncomingNonce = ByteUtil.Ge(inSequence & 4294967295L);
+					IncomingNonce = ByteUtil.GetInt64Bytes(inSequence & 4294967295L);
 				}
 				else
 				{
-					OutgoingNonce = ByteUtil.Ge(outSequence & 4294967295L);
+					OutgoingNonce = ByteUtil.GetInt64Bytes(outSequence & 4294967295L);
 				}
 				transform = new PacketCipher(key, transformIv, 128, direction != 0, true);
 			}
@@ -2626,7 +2626,7 @@ namespace SshTransport
 				else
 				{
 					macParts = ByteUtil.SplitList(macName, "-");
-					macAlgorithm = ByteUtil.r("", macParts, 0, 2);
+					macAlgorithm = ByteUtil.JoinRange("", macParts, 0, 2);
 					if (macAlgorithm.Equals("hmacsha2"))
 					{
 						if (macParts.Length < 3)
@@ -3632,7 +3632,7 @@ namespace SshTransport
 						}
 						else
 						{
-							inPacketLength = ByteUtil.JV(inBuffer, 0) + 4;
+							inPacketLength = ByteUtil.ReadInt32(inBuffer, 0) + 4;
 						}
 
 						// a packet never carries more than a full receive window plus framing
@@ -3693,7 +3693,7 @@ namespace SshTransport
 						if (incomingMac != null)
 						{
 							incomingMac.Initialize();
-							sequenceBytes = ByteUtil.GL(inSequence);
+							sequenceBytes = ByteUtil.GetInt32Bytes(inSequence);
 							incomingMac.TransformBlock(sequenceBytes, 0, sequenceBytes.Length, sequenceBytes, 0);
 							incomingMac.TransformBlock(inBuffer, 0, inPacketLength, inBuffer, 0);
 							incomingMac.TransformFinalBlock(SshConstants.k, 0, 0);
@@ -4020,14 +4020,14 @@ namespace SshTransport
 				while (index < paddedLength)
 				{
 					line.Append("\r\n");
-					line.Append(ByteUtil.A((long) index, 4, true));
+					line.Append(ByteUtil.ToHex((long) index, 4, true));
 					line.Append("  ");
 					ascii.SetLength(0);
 					for (int column = 0; column < 16; column++, index++)
 					{
 						if (index < length)
 						{
-							line.Append(ByteUtil.A((long) data[start + index], 1, true));
+							line.Append(ByteUtil.ToHex((long) data[start + index], 1, true));
 							if (data[start + index] >= 32 && data[start + index] <= 126)
 							{
 								printable = (char) data[start + index];
@@ -4089,7 +4089,7 @@ namespace SshTransport
 				int column = 0;
 				while (column < 16 && index < data.Length)
 				{
-					text.Append(ByteUtil.A((long) data[index], 1, true));
+					text.Append(ByteUtil.ToHex((long) data[index], 1, true));
 					text.Append(" ");
 					column++;
 					index++;

@@ -681,9 +681,9 @@ namespace SshTransport
 		public static byte[] Ki(string text) { return GetUtf8Bytes(text); }
 		public static bool KP(string text) { return string.IsNullOrEmpty(text); }
 		public static string LD(byte[] data, string encoding) { return Encoding.GetEncoding(encoding).GetString(data); }
-		public static bool LM(byte[] a, byte[] b) { return q(a, b); }
-		public static bool LX(byte[] a, byte[] b) { return q(a, b); }
-		public static string[] S(string value, string separator, bool trim, bool dropEmpty) { return f(value, separator, trim, dropEmpty); }
+		public static bool LM(byte[] a, byte[] b) { return BytesEqual(a, b); }
+		public static bool LX(byte[] a, byte[] b) { return BytesEqual(a, b); }
+		public static string[] S(string value, string separator, bool trim, bool dropEmpty) { return Split(value, separator, trim, dropEmpty); }
 		public static byte[] i(byte[] data) { return data == null ? new byte[0] : (byte[])data.Clone(); }
 		public static byte[] i(byte[] data, int offset, int count) { byte[] part = new byte[count]; Array.Copy(data, offset, part, 0, count); return part; }
 		public static string l(byte value) { return value.ToString("x2"); }

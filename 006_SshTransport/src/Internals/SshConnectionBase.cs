@@ -155,7 +155,7 @@ namespace SshTransport
 			{
 				if (IsConnected()) return;
 				closeError = null;
-				lastReceived = ByteUtil.G();
+				lastReceived = ByteUtil.NowMillis();
 				engine = new SocketEngine(new Listener(this));
 				engine.SetHost(remoteHost);
 				engine.SetPort(remotePort);
@@ -191,13 +191,13 @@ namespace SshTransport
 		public void StartIdleTimer()
 		{
 			StopTimer();
-			idleStart = ByteUtil.G();
+			idleStart = ByteUtil.NowMillis();
 			idleTimer = new Timer(state =>
 			{
 				lock (dnx)
 				{
 					if (!IsConnected()) return;
-					try { OnIdleTimeout((int)((ByteUtil.G() - idleStart) / 1000)); }
+					try { OnIdleTimeout((int)((ByteUtil.NowMillis() - idleStart) / 1000)); }
 					catch (Exception error) { OnErrorMessage(SshException.GetCode(error), SshException.GetMessage(error)); }
 				}
 			}, null, 1000, 1000);
@@ -227,7 +227,7 @@ namespace SshTransport
 			lock (dnx)
 			{
 				Monitor.Wait(dnx, 50);
-				if (timeout > 0 && ByteUtil.G() - lastReceived > timeout * 1000L) throw TimedOut();
+				if (timeout > 0 && ByteUtil.NowMillis() - lastReceived > timeout * 1000L) throw TimedOut();
 			}
 		}
 
@@ -344,7 +344,7 @@ namespace SshTransport
 			{
 				// Bytes read before a close that another thread has made since are of no use.
 				if (!IsConnected()) return;
-				lastReceived = ByteUtil.G();
+				lastReceived = ByteUtil.NowMillis();
 				if (IsDeliveringData() && held.Length == 0)
 				{
 					OnDataIn(data, false);

@@ -55,7 +55,7 @@ namespace SshTransport
 		public override bool Equals(object other)
 		{
 			PublicKeyMaterial key = other as PublicKeyMaterial;
-			return key != null && ByteUtil.q(Blob, key.Blob);
+			return key != null && ByteUtil.BytesEqual(Blob, key.Blob);
 		}
 
 		public override int GetHashCode() { return Blob == null ? 0 : Blob.Length; }

@@ -51,7 +51,7 @@ namespace SshTransport
 		public void WriteUInt32(int value)
 		{
 			Ensure(4);
-			ByteUtil.w(value & 0xffffffffL, data, length, 4);
+			ByteUtil.WriteBigEndian(value & 0xffffffffL, data, length, 4);
 			length += 4;
 		}
 

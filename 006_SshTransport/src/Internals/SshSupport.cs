@@ -23,9 +23,9 @@ namespace SshTransport
 		}
 
 		/// <summary>Splits at the separator, trimming each part when asked; empty parts are dropped.</summary>
-		public static string[] b(string value, string separator, bool trim) { return f(value, separator, trim, true); }
+		public static string[] SplitNonEmpty(string value, string separator, bool trim) { return Split(value, separator, trim, true); }
 
-		public static string[] f(string value, string separator, bool trim, bool dropEmpty)
+		public static string[] Split(string value, string separator, bool trim, bool dropEmpty)
 		{
 			if (value == null) return new string[0];
 			string[] parts = value.Split(new string[] { separator }, StringSplitOptions.None);
@@ -43,20 +43,20 @@ namespace SshTransport
 		public static string V(string separator, string[] values) { return Join(values, separator); }
 
 		/// <summary>Joins count parts from start with the separator.</summary>
-		public static string r(string separator, string[] values, int start, int count)
+		public static string JoinRange(string separator, string[] values, int start, int count)
 		{
 			return string.Join(separator, values, start, Math.Min(count, values.Length - start));
 		}
 
 		/// <summary>True when the list holds the name.</summary>
-		public static bool Jr(string[] values, string name)
+		public static bool ContainsIgnoreCase(string[] values, string name)
 		{
 			foreach (string value in values) if (EqualsIgnoreCase(value, name)) return true;
 			return false;
 		}
 
 		public static string D(string value, int start, int end) { return value.Substring(start, end - start); }
-		public static string JU(string value, int start) { return value.Substring(start); }
+		public static string SubstringFrom(string value, int start) { return value.Substring(start); }
 		public static long z(string value) { return long.Parse(value.Trim()); }
 
 		public static byte[] CopyRange(byte[] data, int offset, int count)
@@ -66,11 +66,11 @@ namespace SshTransport
 			return result;
 		}
 
-		/// <summary>Bytes of a text in the given code (8: UTF-8, as Gq gives them).</summary>
+		/// <summary>Bytes of a text in the given code (8: UTF-8, as GetUtf8Bytes gives them).</summary>
 		public static byte[] K(int code, byte[] data) { return (byte[])data.Clone(); }
 
 		/// <summary>Kind 1 gives the MD5 digest of the bytes; kind 8 (UTF-8 text) gives them as they are.</summary>
-		public static byte[] G(int kind, byte[] data)
+		public static byte[] Digest(int kind, byte[] data)
 		{
 			if (kind == 1)
 			{
@@ -80,14 +80,13 @@ namespace SshTransport
 		}
 
 		/// <summary>Milliseconds since 1970 (UTC).</summary>
-		public static long G() { return (DateTime.UtcNow.Ticks - 621355968000000000L) / TimeSpan.TicksPerMillisecond; }
+		public static long NowMillis() { return (DateTime.UtcNow.Ticks - 621355968000000000L) / TimeSpan.TicksPerMillisecond; }
 
-		public static byte[] Gq(string text) { return Encoding.UTF8.GetBytes(text ?? ""); }
-		public static string GO(byte[] data) { return Encoding.UTF8.GetString(data); }
-		public static string Gr(byte[] data) { return Convert.ToBase64String(data); }
-		public static byte[] c(string text) { return Convert.FromBase64String(text); }
+		public static string GetUtf8String(byte[] data) { return Encoding.UTF8.GetString(data); }
+		public static string ToBase64(byte[] data) { return Convert.ToBase64String(data); }
+		public static byte[] FromBase64(string text) { return Convert.FromBase64String(text); }
 
-		public static bool q(byte[] a, byte[] b)
+		public static bool BytesEqual(byte[] a, byte[] b)
 		{
 			if (a == null || b == null || a.Length != b.Length) return a == b;
 			for (int i = 0; i < a.Length; i++) if (a[i] != b[i]) return false;
@@ -95,17 +94,17 @@ namespace SshTransport
 		}
 
 		/// <summary>Reads a big-endian number of count bytes.</summary>
-		public static int j(byte[] data, int offset, int count)
+		public static int ReadBigEndian(byte[] data, int offset, int count)
 		{
 			int value = 0;
 			for (int i = 0; i < count; i++) value = (value << 8) | data[offset + i];
 			return value;
 		}
 
-		public static int JV(byte[] data, int offset) { return j(data, offset, 4); }
+		public static int ReadInt32(byte[] data, int offset) { return ReadBigEndian(data, offset, 4); }
 
 		/// <summary>Writes the value big-endian into count bytes.</summary>
-		public static void w(long value, byte[] data, int offset, int count)
+		public static void WriteBigEndian(long value, byte[] data, int offset, int count)
 		{
 			for (int i = count - 1; i >= 0; i--)
 			{
@@ -115,13 +114,13 @@ namespace SshTransport
 		}
 
 		/// <summary>The value rounded up to a whole number of blocks.</summary>
-		public static int w(int value, int block) { return (value + block - 1) / block * block; }
+		public static int RoundUpToBlock(int value, int block) { return (value + block - 1) / block * block; }
 
-		public static byte[] GL(int value) { byte[] result = new byte[4]; w(value, result, 0, 4); return result; }
-		public static byte[] Ge(long value) { byte[] result = new byte[8]; w(value, result, 0, 8); return result; }
+		public static byte[] GetInt32Bytes(int value) { byte[] result = new byte[4]; WriteBigEndian(value, result, 0, 4); return result; }
+		public static byte[] GetInt64Bytes(long value) { byte[] result = new byte[8]; WriteBigEndian(value, result, 0, 8); return result; }
 
 		/// <summary>Hex of the value in count bytes, upper case when asked.</summary>
-		public static string A(long value, int count, bool upper)
+		public static string ToHex(long value, int count, bool upper)
 		{
 			string text = value.ToString(upper ? "X" : "x").PadLeft(count * 2, '0');
 			return text.Length > count * 2 ? text.Substring(text.Length - count * 2) : text;
@@ -145,7 +144,7 @@ namespace SshTransport
 	internal static class BufferCopy
 	{
 		public static void Copy(Array source, int sourceIndex, Array target, int targetIndex, int count) { Array.Copy(source, sourceIndex, target, targetIndex, count); }
-		public static long UnixTimeMillis() { return ByteUtil.G(); }
+		public static long UnixTimeMillis() { return ByteUtil.NowMillis(); }
 	}
 
 	/// <summary>
