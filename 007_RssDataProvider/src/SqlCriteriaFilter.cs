@@ -106,7 +106,7 @@ namespace RssDataProvider {
             // or null check is involved on this node or its base.
             bool alwaysTrue = (base.c().IsVisible() || base.x().IsVisible()) && (!this.HasTableAlias() && !this.RequiresNullCheck());
             if (alwaysTrue) {
-                this.OO(MatchResult.g);
+                this.SetOutcome(MatchResult.g);
             }
         }
 
@@ -139,7 +139,7 @@ namespace RssDataProvider {
                         // marked MatchResult.g. No text is returned here; control falls through to
                         // the generic criteria text at the end.
                         if (isFinal && context.u()) {
-                            this.OO(MatchResult.g);
+                            this.SetOutcome(MatchResult.g);
                         } else if (!this.JZ(context.G(EvdeFen.Sql.OperationRank.Where))) {
                             // From here on the text stands as the final filter, so the flag is
                             // cleared to null.
@@ -269,7 +269,7 @@ namespace RssDataProvider {
             protected abstract MatchResult ComputeResult(IValue left, IValue right);
 
             protected virtual bool IsNullOperand(IValue left, IValue right) {
-                return left.OW() || right.OW();
+                return left.IsNull() || right.IsNull();
             }
 
             public ComparisonResult Compare(IValue left, IValue right) {
@@ -295,37 +295,37 @@ namespace RssDataProvider {
 
         private sealed class GreaterThanStrategy : SqlCriteriaFilter.ComparisonStrategy {
             protected override MatchResult ComputeResult(IValue left, IValue right) {
-                return left.JS(right) > 0 ? MatchResult.g : MatchResult.I;
+                return left.CompareTo(right) > 0 ? MatchResult.g : MatchResult.I;
             }
         }
 
         private sealed class GreaterOrEqualStrategy : SqlCriteriaFilter.ComparisonStrategy {
             protected override MatchResult ComputeResult(IValue left, IValue right) {
-                return left.JS(right) >= 0 ? MatchResult.g : MatchResult.I;
+                return left.CompareTo(right) >= 0 ? MatchResult.g : MatchResult.I;
             }
         }
 
         private class EqualStrategy : SqlCriteriaFilter.ComparisonStrategy {
             protected override MatchResult ComputeResult(IValue left, IValue right) {
-                return left.JS(right) == 0 ? MatchResult.g : MatchResult.I;
+                return left.CompareTo(right) == 0 ? MatchResult.g : MatchResult.I;
             }
         }
 
         private class NotEqualStrategy : SqlCriteriaFilter.ComparisonStrategy {
             protected override MatchResult ComputeResult(IValue left, IValue right) {
-                return left.JS(right) == 0 ? MatchResult.I : MatchResult.g;
+                return left.CompareTo(right) == 0 ? MatchResult.I : MatchResult.g;
             }
         }
 
         private sealed class LessThanStrategy : SqlCriteriaFilter.ComparisonStrategy {
             protected override MatchResult ComputeResult(IValue left, IValue right) {
-                return left.JS(right) < 0 ? MatchResult.g : MatchResult.I;
+                return left.CompareTo(right) < 0 ? MatchResult.g : MatchResult.I;
             }
         }
 
         private sealed class LessOrEqualStrategy : SqlCriteriaFilter.ComparisonStrategy {
             protected override MatchResult ComputeResult(IValue left, IValue right) {
-                return left.JS(right) <= 0 ? MatchResult.g : MatchResult.I;
+                return left.CompareTo(right) <= 0 ? MatchResult.g : MatchResult.I;
             }
         }
 
@@ -394,10 +394,10 @@ namespace RssDataProvider {
             }
 
             public override void ConfigureParameters(IQueryParameters parameters, IVisibleRow left, IVisibleRow right) {
-                if (!((ICriteriaNode)right).OO() || ((IValue)right).OW()) {
+                if (!((ICriteriaNode)right).IsKnown() || ((IValue)right).IsNull()) {
                     throw new Exception("Absent LIKE pattern");
                 }
-                string likePattern = ((IValue)right).Oy().ToString();
+                string likePattern = ((IValue)right).GetValue().ToString();
                 string regexPattern = this.ToRegexPattern(likePattern);
                 // Singleline lets ".*" and "." also match newlines inside the value.
                 this.pattern = new Regex(regexPattern, RegexOptions.Singleline | RegexOptions.IgnoreCase);
@@ -408,11 +408,11 @@ namespace RssDataProvider {
             /// in ConfigureParameters.
             /// </summary>
             protected override bool IsNullOperand(IValue left, IValue right) {
-                return left.OW();
+                return left.IsNull();
             }
 
             protected override MatchResult ComputeResult(IValue left, IValue right) {
-                return this.pattern.IsMatch(left.Oy().ToString()) ? MatchResult.g : MatchResult.I;
+                return this.pattern.IsMatch(left.GetValue().ToString()) ? MatchResult.g : MatchResult.I;
             }
         }
 
@@ -435,7 +435,7 @@ namespace RssDataProvider {
                             IValue item = items.Current;
                             // Stops at the first item that compares equal. Duplicates in the list
                             // do not change the result.
-                            if (item.JS(value) == 0) {
+                            if (item.CompareTo(value) == 0) {
                                 found = true;
                                 break;
                             }
@@ -451,7 +451,7 @@ namespace RssDataProvider {
             }
 
             protected override MatchResult ComputeResult(IValue left, IValue right) {
-                return left.OW() || !this.ContainsValue(left, right) ? MatchResult.I : MatchResult.g;
+                return left.IsNull() || !this.ContainsValue(left, right) ? MatchResult.I : MatchResult.g;
             }
         }
 
@@ -461,7 +461,7 @@ namespace RssDataProvider {
         /// </summary>
         private sealed class InSubqueryStrategy : SqlCriteriaFilter.InListStrategy {
             protected override bool IsNullOperand(IValue left, IValue right) {
-                return right.OW();
+                return right.IsNull();
             }
 
             protected override bool ContainsValue(IValue value, IValue list) {
@@ -472,7 +472,7 @@ namespace RssDataProvider {
         private sealed class NotInListStrategy : SqlCriteriaFilter.InListStrategy {
             protected override MatchResult ComputeResult(IValue left, IValue right) {
                 // Same left test as InListStrategy, with the membership result inverted.
-                return left.OW() || this.ContainsValue(left, right) ? MatchResult.I : MatchResult.g;
+                return left.IsNull() || this.ContainsValue(left, right) ? MatchResult.I : MatchResult.g;
             }
         }
 

@@ -8,18 +8,18 @@ namespace RssDataProvider
     using System.Globalization;
     using EvdeFen.Sql;
 
-    /// <summary>A value in a condition: OW whether it is null, JS how it compares with another, Oy the value.</summary>
+    /// <summary>A value in a condition: whether it is null, how it compares with another, the value.</summary>
     internal interface IValue
     {
-        bool OW();
-        int JS(IValue other);
-        object Oy();
+        bool IsNull();
+        int CompareTo(IValue other);
+        object GetValue();
     }
 
-    /// <summary>A node of a condition: OO whether its value is known before any row is read.</summary>
+    /// <summary>A node of a condition: IsKnown whether its value is known before any row is read.</summary>
     internal interface ICriteriaNode
     {
-        bool OO();
+        bool IsKnown();
     }
 
     /// <summary>A condition node that filters rows.</summary>
@@ -100,11 +100,11 @@ namespace RssDataProvider
 
         protected ComparisonResult(bool? value) { this.value = value; }
 
-        public bool OW() => value == null;
+        public bool IsNull() => value == null;
 
-        public int JS(IValue other) => ValueComparer.Compare(Oy(), other.Oy());
+        public int CompareTo(IValue other) => ValueComparer.Compare(GetValue(), other.GetValue());
 
-        public object Oy() => value;
+        public object GetValue() => value;
     }
 
     /// <summary>The three outcomes: g true, I false, x unknown.</summary>
@@ -143,13 +143,13 @@ namespace RssDataProvider
 
         public bool IsEditable() => false;
 
-        public bool OO() => known;
+        public bool IsKnown() => known;
 
-        public bool OW() => value == null;
+        public bool IsNull() => value == null;
 
-        public int JS(IValue other) => ValueComparer.Compare(value, other.Oy());
+        public int CompareTo(IValue other) => ValueComparer.Compare(value, other.GetValue());
 
-        public object Oy() => value;
+        public object GetValue() => value;
 
         public SqlTable ny() => expression is SqlColumn column ? column.GetTable() : null;
 
@@ -172,7 +172,7 @@ namespace RssDataProvider
 
     /// <summary>
     /// A comparison node of a condition tree: its operator, its parent node, its condition (D) and
-    /// the two operands taken from the condition's sides (c left, x right). OO sets the node's
+    /// the two operands taken from the condition's sides (c left, x right). SetOutcome sets the node's
     /// outcome when it is known without reading rows; Apply readies the node for a query.
     /// </summary>
     internal abstract class CriteriaFilterBase : ICriteriaNode
@@ -206,9 +206,9 @@ namespace RssDataProvider
             outcome = null;
         }
 
-        public bool OO() => outcome != null;
+        public bool IsKnown() => outcome != null;
 
-        public void OO(IValue value) => outcome = value;
+        public void SetOutcome(IValue value) => outcome = value;
 
         public virtual bool IsTerminal() => false;
 
@@ -220,7 +220,7 @@ namespace RssDataProvider
         public virtual string GetTableAlias() => parent is CriteriaFilterBase node ? node.GetTableAlias() : null;
 
         /// <summary>Whether the node stays with this layer: its outcome is known, or its operation does not go to the source.</summary>
-        public bool JZ(bool toSource) => OO() || !toSource;
+        public bool JZ(bool toSource) => IsKnown() || !toSource;
 
         protected abstract IValue CompareValues(IValue left, IValue right);
 
