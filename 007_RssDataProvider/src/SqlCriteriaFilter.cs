@@ -81,7 +81,7 @@ namespace RssDataProvider {
                 return;
             }
             // Any operator not listed here, CONTAINS aside (it shares EqualStrategy), gets a
-            // strategy whose result is always MatchResult.x.
+            // strategy whose result is always MatchResult.Unknown.
             this.strategy = new SqlCriteriaFilter.PassThroughStrategy();
         }
 
@@ -102,11 +102,11 @@ namespace RssDataProvider {
             // The strategy must be initialized here, before any comparison runs. LikeStrategy
             // builds its regex at this point and throws if the pattern operand is absent.
             this.strategy.Initialize(context.GetState(), base.c(), base.x());
-            // Short-circuits to MatchResult.g only when an operand is visible and no table alias
+            // Short-circuits to MatchResult.True only when an operand is visible and no table alias
             // or null check is involved on this node or its base.
             bool alwaysTrue = (base.c().IsVisible() || base.x().IsVisible()) && (!this.HasTableAlias() && !this.RequiresNullCheck());
             if (alwaysTrue) {
-                this.SetOutcome(MatchResult.g);
+                this.SetOutcome(MatchResult.True);
             }
         }
 
@@ -136,10 +136,10 @@ namespace RssDataProvider {
                 if (left is IColumnOperand && right is IListOperand) {
                     if (AliasUtil.x(((IColumnOperand)left).ny().GetAlias(), table.GetAlias())) {
                         // When this is the final step and the context asks for it, the node is
-                        // marked MatchResult.g. No text is returned here; control falls through to
+                        // marked MatchResult.True. No text is returned here; control falls through to
                         // the generic criteria text at the end.
                         if (isFinal && context.u()) {
-                            this.SetOutcome(MatchResult.g);
+                            this.SetOutcome(MatchResult.True);
                         } else if (!this.JZ(context.G(EvdeFen.Sql.OperationRank.Where))) {
                             // From here on the text stands as the final filter, so the flag is
                             // cleared to null.
@@ -263,7 +263,7 @@ namespace RssDataProvider {
 
         /// <summary>
         /// Base for the per-operator comparisons. When IsNullOperand is true, Compare returns
-        /// MatchResult.x without calling ComputeResult.
+        /// MatchResult.Unknown without calling ComputeResult.
         /// </summary>
         private abstract class ComparisonStrategy {
             protected abstract MatchResult ComputeResult(IValue left, IValue right);
@@ -275,7 +275,7 @@ namespace RssDataProvider {
             public ComparisonResult Compare(IValue left, IValue right) {
                 ComparisonResult result;
                 if (this.IsNullOperand(left, right)) {
-                    result = MatchResult.x;
+                    result = MatchResult.Unknown;
                 } else {
                     result = this.ComputeResult(left, right);
                 }
@@ -295,43 +295,43 @@ namespace RssDataProvider {
 
         private sealed class GreaterThanStrategy : SqlCriteriaFilter.ComparisonStrategy {
             protected override MatchResult ComputeResult(IValue left, IValue right) {
-                return left.CompareTo(right) > 0 ? MatchResult.g : MatchResult.I;
+                return left.CompareTo(right) > 0 ? MatchResult.True : MatchResult.False;
             }
         }
 
         private sealed class GreaterOrEqualStrategy : SqlCriteriaFilter.ComparisonStrategy {
             protected override MatchResult ComputeResult(IValue left, IValue right) {
-                return left.CompareTo(right) >= 0 ? MatchResult.g : MatchResult.I;
+                return left.CompareTo(right) >= 0 ? MatchResult.True : MatchResult.False;
             }
         }
 
         private class EqualStrategy : SqlCriteriaFilter.ComparisonStrategy {
             protected override MatchResult ComputeResult(IValue left, IValue right) {
-                return left.CompareTo(right) == 0 ? MatchResult.g : MatchResult.I;
+                return left.CompareTo(right) == 0 ? MatchResult.True : MatchResult.False;
             }
         }
 
         private class NotEqualStrategy : SqlCriteriaFilter.ComparisonStrategy {
             protected override MatchResult ComputeResult(IValue left, IValue right) {
-                return left.CompareTo(right) == 0 ? MatchResult.I : MatchResult.g;
+                return left.CompareTo(right) == 0 ? MatchResult.False : MatchResult.True;
             }
         }
 
         private sealed class LessThanStrategy : SqlCriteriaFilter.ComparisonStrategy {
             protected override MatchResult ComputeResult(IValue left, IValue right) {
-                return left.CompareTo(right) < 0 ? MatchResult.g : MatchResult.I;
+                return left.CompareTo(right) < 0 ? MatchResult.True : MatchResult.False;
             }
         }
 
         private sealed class LessOrEqualStrategy : SqlCriteriaFilter.ComparisonStrategy {
             protected override MatchResult ComputeResult(IValue left, IValue right) {
-                return left.CompareTo(right) <= 0 ? MatchResult.g : MatchResult.I;
+                return left.CompareTo(right) <= 0 ? MatchResult.True : MatchResult.False;
             }
         }
 
         /// <summary>
         /// Reuses the equality test. The operand check is disabled so the comparison always runs
-        /// through ComputeResult instead of returning MatchResult.x.
+        /// through ComputeResult instead of returning MatchResult.Unknown.
         /// </summary>
         private sealed class IsNullStrategy : SqlCriteriaFilter.EqualStrategy {
             protected override bool IsNullOperand(IValue left, IValue right) {
@@ -412,7 +412,7 @@ namespace RssDataProvider {
             }
 
             protected override MatchResult ComputeResult(IValue left, IValue right) {
-                return this.pattern.IsMatch(left.GetValue().ToString()) ? MatchResult.g : MatchResult.I;
+                return this.pattern.IsMatch(left.GetValue().ToString()) ? MatchResult.True : MatchResult.False;
             }
         }
 
@@ -451,13 +451,13 @@ namespace RssDataProvider {
             }
 
             protected override MatchResult ComputeResult(IValue left, IValue right) {
-                return left.IsNull() || !this.ContainsValue(left, right) ? MatchResult.I : MatchResult.g;
+                return left.IsNull() || !this.ContainsValue(left, right) ? MatchResult.False : MatchResult.True;
             }
         }
 
         /// <summary>
         /// Membership is tested against a value set rather than by scanning. Only the right operand
-        /// can trigger MatchResult.x.
+        /// can trigger MatchResult.Unknown.
         /// </summary>
         private sealed class InSubqueryStrategy : SqlCriteriaFilter.InListStrategy {
             protected override bool IsNullOperand(IValue left, IValue right) {
@@ -472,13 +472,13 @@ namespace RssDataProvider {
         private sealed class NotInListStrategy : SqlCriteriaFilter.InListStrategy {
             protected override MatchResult ComputeResult(IValue left, IValue right) {
                 // Same left test as InListStrategy, with the membership result inverted.
-                return left.IsNull() || this.ContainsValue(left, right) ? MatchResult.I : MatchResult.g;
+                return left.IsNull() || this.ContainsValue(left, right) ? MatchResult.False : MatchResult.True;
             }
         }
 
         private sealed class PassThroughStrategy : SqlCriteriaFilter.ComparisonStrategy {
             protected override MatchResult ComputeResult(IValue left, IValue right) {
-                return MatchResult.x;
+                return MatchResult.Unknown;
             }
         }
     }

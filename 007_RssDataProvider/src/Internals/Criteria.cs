@@ -107,12 +107,12 @@ namespace RssDataProvider
         public object GetValue() => value;
     }
 
-    /// <summary>The three outcomes: g true, I false, x unknown.</summary>
+    /// <summary>The three outcomes: true, false, unknown.</summary>
     internal sealed class MatchResult : ComparisonResult
     {
-        public static readonly MatchResult g = new MatchResult(true);
-        public static readonly MatchResult I = new MatchResult(false);
-        public static readonly MatchResult x = new MatchResult(null);
+        public static readonly MatchResult True = new MatchResult(true);
+        public static readonly MatchResult False = new MatchResult(false);
+        public static readonly MatchResult Unknown = new MatchResult(null);
 
         private MatchResult(bool? value) : base(value) { }
     }
