@@ -1494,7 +1494,7 @@ namespace SshTransport
 							{
 								// DATE values are rewritten to "yyyy-MM-dd HH:mm:ss" text, and the
 								// field type stays undefined.
-								sa = DateTimeHelper.q(sa).hh("yyyy-MM-dd HH:mm:ss");
+								sa = DateTimeHelper.Parse(sa).Format("yyyy-MM-dd HH:mm:ss");
 							}
 							else if (dataType == SqlValueType.BLOB || dataType == SqlValueType.CLOB)
 							{
@@ -1565,7 +1565,7 @@ namespace SshTransport
 							{
 								// DATETIME values are normalised to "yyyy-MM-dd HH:mm:ss", for
 								// example "2020-01-02 03:04:05".
-								val = DateTimeHelper.q(val).hh("yyyy-MM-dd HH:mm:ss");
+								val = DateTimeHelper.Parse(val).Format("yyyy-MM-dd HH:mm:ss");
 							}
 						}
 

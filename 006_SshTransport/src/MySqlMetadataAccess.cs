@@ -550,9 +550,9 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 																{
 																	ConnectionPropertyList properties = ProviderConfig.BuildPropertyMetadata();
 																	ParameterCollection<string> propertyNames = this.connection.ListConnectionPropertyNames();
-																	for (int index = 0; index < properties.f(); index++)
+																	for (int index = 0; index < properties.GetCount(); index++)
 																	{
-																		MetadataRow property = properties.K(index);
+																		MetadataRow property = properties.GetAt(index);
 																		string propertyName = SecurityHelpers.ToInvariantString(property.GetText("PropertyName"));
 																		// These credential-like properties keep their
 																		// metadata row, but their current value is never
@@ -563,7 +563,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 																			check = propertyNames.Contains(propertyName);
 																			if (check)
 																			{
-																				properties.K(index).SetValue("Value", this.connection.GetConnectionProperty(propertyName));
+																				properties.GetAt(index).SetValue("Value", this.connection.GetConnectionProperty(propertyName));
 																			}
 																		}
 																	}
@@ -600,11 +600,11 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 																			row.Add("True");
 																			row.Add("True");
 																			row.Add(propertyName);
-																			properties.P(row.ToArray(), ConnectionPropertyList.u);
+																			properties.AddRecord(row.ToArray(), ConnectionPropertyList.Fields);
 																		}
 																	}
-																	properties.U();
-																	rows = properties.X();
+																	properties.TrimExcess();
+																	rows = properties.ToRows();
 																}
 																else
 																{
@@ -1642,12 +1642,12 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			check = status.G() != null;
 			if (check)
 			{
-				row.SetValue("LastModTime", status.G().hh("yyyy-MM-dd'T'HH:mm:ssZ"));
+				row.SetValue("LastModTime", status.G().Format("yyyy-MM-dd'T'HH:mm:ssZ"));
 			}
 			check = status.f() != null;
 			if (check)
 			{
-				row.SetValue("LastRunTime", status.f().hh("yyyy-MM-dd'T'HH:mm:ssZ"));
+				row.SetValue("LastRunTime", status.f().Format("yyyy-MM-dd'T'HH:mm:ssZ"));
 			}
 			row.SetValue("AffectedRows", "" + status.c());
 			check = status.O() != null;
@@ -1674,7 +1674,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		row.SetValue("ConnectionId", entry.u);
 		row.SetValue("Sql", entry.bci);
 		row.SetValue("IsRunning", entry.bcj ? "true" : "false");
-		row.SetValue("StartTime", entry.D == null ? null : entry.D.hh("yyyy-MM-dd HH:mm:ss"));
+		row.SetValue("StartTime", entry.D == null ? null : entry.D.Format("yyyy-MM-dd HH:mm:ss"));
 		row.SetValue("AffectedRows", "" + entry.I);
 		MetadataRow result = row;
 		return result;

@@ -774,7 +774,7 @@ namespace SshTransport
 
           if (data.TypeCode == 13)
           {
-            return DateTimeHelper.P(value, "yyyy");
+            return DateTimeHelper.ParseExact(value, "yyyy");
           }
           else if (data.TypeCode == 10)
           {
@@ -811,7 +811,7 @@ namespace SshTransport
           {
             try
             {
-              return converter.b(value, type, serverLength);
+              return converter.Convert(value, type, serverLength);
             }
             catch (Exception)
             {
@@ -822,7 +822,7 @@ namespace SshTransport
           }
       }
 
-      return converter.b(value, type, serverLength);
+      return converter.Convert(value, type, serverLength);
     }
 
     protected internal ColumnInfo[] GetColumnInfos()

@@ -10,7 +10,7 @@ namespace SshTransport
 	internal interface IValueConverter
 	{
 		void SetCulture(string name);
-		object b(string value, int type, int scale);
+		object Convert(string value, int type, int scale);
 
 		class Factory
 		{
@@ -32,7 +32,7 @@ namespace SshTransport
 			catch (Exception) { culture = CultureInfo.InvariantCulture; }
 		}
 
-		public object b(string value, int type, int scale)
+		public object Convert(string value, int type, int scale)
 		{
 			if (value == null) return null;
 			CultureInfo inv = CultureInfo.InvariantCulture;
@@ -67,7 +67,7 @@ namespace SshTransport
 		}
 
 		/// <summary>Reads a date in the given format ("yyyy" for a YEAR column).</summary>
-		public static DateTimeHelper P(string text, string format)
+		public static DateTimeHelper ParseExact(string text, string format)
 		{
 			DateTime parsed = DateTime.ParseExact(text, format, CultureInfo.InvariantCulture);
 			return new DateTimeHelper(parsed.Year, parsed.Month, parsed.Day);
@@ -79,13 +79,13 @@ namespace SshTransport
 		}
 
 		/// <summary>Reads a date and time in any of the invariant forms (ISO "2020-01-02 03:04:05" among them).</summary>
-		public static DateTimeHelper q(string text)
+		public static DateTimeHelper Parse(string text)
 		{
 			return new DateTimeHelper(DateTime.Parse(text, CultureInfo.InvariantCulture, DateTimeStyles.None));
 		}
 
 		/// <summary>The value written in the given format.</summary>
-		public string hh(string format)
+		public string Format(string format)
 		{
 			return value.ToString(format, CultureInfo.InvariantCulture);
 		}

@@ -29,7 +29,7 @@ namespace SshTransport
 	/// <summary>
 	/// The connection settings described for sys_connection_props: records of 11 strings (Name,
 	/// ShortDescription, Type, Values, Default, Category, Required, Value, IsSessionProperty,
-	/// IsSensitive, PropertyName), one row per record. f counts the rows, K gives one.
+	/// IsSensitive, PropertyName), one row per record.
 	/// </summary>
 	internal sealed class ConnectionPropertyList
 	{
@@ -50,14 +50,12 @@ namespace SshTransport
 			}
 		}
 
-		public int f() { return rows.Count; }
-		public MetadataRow K(int index) { return rows[index]; }
+		public int GetCount() { return rows.Count; }
+		public MetadataRow GetAt(int index) { return rows[index]; }
 
-		/// <summary>The fields of a record, in order (P takes a record under them).</summary>
-		public static readonly string[] u = Fields;
 
 		/// <summary>Adds a record of values under the fields.</summary>
-		public void P(string[] record, string[] fields)
+		public void AddRecord(string[] record, string[] fields)
 		{
 			MetadataRow row = new MetadataRow();
 			for (int i = 0; i < fields.Length && i < record.Length; i++) row.SetValue(fields[i], record[i]);
@@ -65,10 +63,10 @@ namespace SshTransport
 		}
 
 		/// <summary>Done adding: the list keeps no spare room.</summary>
-		public void U() { rows.TrimExcess(); }
+		public void TrimExcess() { rows.TrimExcess(); }
 
 		/// <summary>The rows, as the metadata tables list them.</summary>
-		public ParameterCollection<MetadataRow> X()
+		public ParameterCollection<MetadataRow> ToRows()
 		{
 			ParameterCollection<MetadataRow> result = new ParameterCollection<MetadataRow>();
 			result.AddRange(rows);
