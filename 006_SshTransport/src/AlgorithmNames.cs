@@ -55,11 +55,11 @@ namespace SshTransport
 
         public static System.String[] GetCipherNames()
         {
-            CryptoProvider provider = CryptoProvider.H();
+            CryptoProvider provider = CryptoProvider.GetInstance();
             PacketQueue names = new PacketQueue();
             names.Add("none");
             System.String[] result;
-            bool skip = !provider.f("AES");
+            bool skip = !provider.SupportsCipher("AES");
             if (!skip)
             {
                 names.Add("aes256-ctr");
@@ -71,30 +71,30 @@ namespace SshTransport
                 names.Add("aes128-gcm@openssh.com");
                 names.Add("aes256-gcm@openssh.com");
             }
-            skip = !provider.f("3DES");
+            skip = !provider.SupportsCipher("3DES");
             if (!skip)
             {
                 names.Add("3des-ctr");
                 names.Add("3des-cbc");
             }
-            skip = !provider.f("CAST5") && !provider.f("CAST128");
+            skip = !provider.SupportsCipher("CAST5") && !provider.SupportsCipher("CAST128");
             if (!skip)
             {
                 names.Add("cast128-cbc");
             }
-            skip = !provider.f("BLOWFISH");
+            skip = !provider.SupportsCipher("BLOWFISH");
             if (!skip)
             {
                 names.Add("blowfish-cbc");
             }
-            skip = !provider.f("ARCFOUR");
+            skip = !provider.SupportsCipher("ARCFOUR");
             if (!skip)
             {
                 names.Add("arcfour");
                 names.Add("arcfour128");
                 names.Add("arcfour256");
             }
-            skip = !provider.f("CHACHA20-POLY1305");
+            skip = !provider.SupportsCipher("CHACHA20-POLY1305");
             if (!skip)
             {
                 names.Add("chacha20-poly1305@openssh.com");
@@ -105,23 +105,23 @@ namespace SshTransport
 
         public static System.String[] GetHostKeyNames()
         {
-            CryptoProvider provider = CryptoProvider.H();
+            CryptoProvider provider = CryptoProvider.GetInstance();
             PacketQueue names = new PacketQueue();
             System.String[] result;
-            bool skip = !provider.j("RSA");
+            bool skip = !provider.SupportsKeyType("RSA");
             if (!skip)
             {
                 names.Add("ssh-rsa");
                 names.Add("ssh-rsa-cert-v01@openssh.com");
                 names.Add("x509v3-sign-rsa");
             }
-            skip = !provider.j("DSA");
+            skip = !provider.SupportsKeyType("DSA");
             if (!skip)
             {
                 names.Add("ssh-dss");
                 names.Add("x509v3-sign-dss");
             }
-            skip = !provider.j("ECC");
+            skip = !provider.SupportsKeyType("ECC");
             if (!skip)
             {
                 names.Add("ecdsa-sha2-nistp256");
@@ -145,35 +145,35 @@ namespace SshTransport
 
         public static System.String[] GetMacNames()
         {
-            CryptoProvider provider = CryptoProvider.H();
+            CryptoProvider provider = CryptoProvider.GetInstance();
             PacketQueue names = new PacketQueue();
             names.Add("none");
             System.String[] result;
-            bool skip = !provider.E("HMACSHA1");
+            bool skip = !provider.SupportsMac("HMACSHA1");
             if (!skip)
             {
                 names.Add("hmac-sha1-96");
                 names.Add("hmac-sha1");
             }
-            skip = !provider.E("HMACMD5");
+            skip = !provider.SupportsMac("HMACMD5");
             if (!skip)
             {
                 names.Add("hmac-md5");
                 names.Add("hmac-md5-96");
             }
-            skip = !provider.E("HMACSHA256");
+            skip = !provider.SupportsMac("HMACSHA256");
             if (!skip)
             {
                 names.Add("hmac-sha2-256");
                 names.Add("hmac-sha2-256-96");
             }
-            skip = !provider.E("HMACSHA512");
+            skip = !provider.SupportsMac("HMACSHA512");
             if (!skip)
             {
                 names.Add("hmac-sha2-512");
                 names.Add("hmac-sha2-512-96");
             }
-            skip = !provider.E("HMACRIPEMD160");
+            skip = !provider.SupportsMac("HMACRIPEMD160");
             if (!skip)
             {
                 names.Add("hmac-ripemd160");

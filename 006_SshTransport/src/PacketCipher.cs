@@ -16,17 +16,17 @@ internal sealed class PacketCipher : ICryptoTransform, IDisposable {
       // In AEAD mode the 64-byte key is split: bytes 32..63 key the length authenticator and bytes
       // 0..31 become the cipher key.
       if (useAEAD) {
-        cryptoProvider = SymmetricCipher.V(SymmetricCipher.dfe);
+        cryptoProvider = SymmetricCipher.Create(SymmetricCipher.dfe);
         ((ICipherConfig)cryptoProvider).q(true);
         encryptMacKey = ByteUtil.CopyRange(key, 32, 32);
         key = ByteUtil.CopyRange(key, 0, 32);
         poly1305 = new MessageAuthenticator();
       } else {
-        cryptoProvider = SymmetricCipher.K();
+        cryptoProvider = SymmetricCipher.Create();
       }
-      cryptoProvider.xF(key);
-      cryptoProvider.xs(iv);
-      cryptoProvider.n(algorithm);
+      cryptoProvider.SetKey(key);
+      cryptoProvider.SetNonce(iv);
+      cryptoProvider.SetTagBits(algorithm);
     } catch (CryptographicException) { }
     isEncryption = encryptionMode;
   }
@@ -67,9 +67,9 @@ internal sealed class PacketCipher : ICryptoTransform, IDisposable {
       if (poly1305 != null && !isEncryption) {
         // When decrypting in AEAD mode the length field must pass through the length authenticator
         // before it can be used.
-        transformedData = new byte[4 + ReadPacketLength(src, index, aad, null, 0) + (cryptoProvider.V()/8)];
+        transformedData = new byte[4 + ReadPacketLength(src, index, aad, null, 0) + (cryptoProvider.GetTagBits()/8)];
       } else {
-        transformedData = new byte[4 + ByteUtil.ReadBigEndian(src, index, 4) + (cryptoProvider.V()/8)];
+        transformedData = new byte[4 + ByteUtil.ReadBigEndian(src, index, 4) + (cryptoProvider.GetTagBits()/8)];
       }
     }
     if (length >= transformedData.Length) {
@@ -77,7 +77,7 @@ internal sealed class PacketCipher : ICryptoTransform, IDisposable {
         if (poly1305 == null) {
           // Without AEAD, the body between the length field and the tag must be a whole number of
           // 16-byte blocks.
-          if ((GetPacketLength() - 4 - (cryptoProvider.V()/8)) % BlockAlignment != 0) {
+          if ((GetPacketLength() - 4 - (cryptoProvider.GetTagBits()/8)) % BlockAlignment != 0) {
             throw new SshException(1014, "Invalid packet.");
           }
         }
@@ -109,24 +109,24 @@ internal sealed class PacketCipher : ICryptoTransform, IDisposable {
     BufferCopy.Copy(src, 0, seqNum, 0, seqNum.Length);
     BufferCopy.Copy(src, 0, dest, destIndex, 4);
     destIndex += 4;
-    int tagSize = (cryptoProvider.V()/8);
+    int tagSize = (cryptoProvider.GetTagBits()/8);
     CipherTransform s = null;
     if (isEncryption) {
-      cryptoProvider.U(seqNum);
-      cryptoProvider.xs(aad);
+      cryptoProvider.SetAad(seqNum);
+      cryptoProvider.SetNonce(aad);
       s = (CipherTransform) cryptoProvider.CreateEncryptor();
     } else {
-      cryptoProvider.U(seqNum);
-      cryptoProvider.xs(aad);
+      cryptoProvider.SetAad(seqNum);
+      cryptoProvider.SetNonce(aad);
       byte[] tag = new byte[tagSize];
       BufferCopy.Copy(src, (length - tagSize), tag, 0, tagSize);
-      cryptoProvider.X(tag);
+      cryptoProvider.SetExpectedTag(tag);
       s = (CipherTransform) cryptoProvider.CreateDecryptor();
     }
     byte[] buffer = s.TransformFinalBlock(src, 4, length - 4 - tagSize);
     BufferCopy.Copy(buffer, 0, dest, destIndex, buffer.Length);
     if (isEncryption) {
-      byte[] tagOut = s.MB();
+      byte[] tagOut = s.GetTag();
       BufferCopy.Copy(tagOut, 0, dest, destIndex + buffer.Length, tagOut.Length);
     }
     // The sequence counter advances after every packet, so both sides must process packets in the

@@ -2431,7 +2431,7 @@ namespace SshTransport
 						}
 					}
 					outgoingMac = null;
-					if (CryptoProvider.H() is ManagedCryptoProvider)
+					if (CryptoProvider.GetInstance() is ManagedCryptoProvider)
 					{
 						try
 						{
@@ -2522,7 +2522,7 @@ namespace SshTransport
 				if (cipherName.EndsWith("-ctr"))
 				{
 					cipherName = ByteUtil.D(cipherName, 0, cipherName.Length - 4);
-					if (CryptoProvider.H() is ManagedCryptoProvider)
+					if (CryptoProvider.GetInstance() is ManagedCryptoProvider)
 					{
 						try
 						{
@@ -2543,7 +2543,7 @@ namespace SshTransport
 				}
 				else
 				{
-					if (CryptoProvider.H() is ManagedCryptoProvider)
+					if (CryptoProvider.GetInstance() is ManagedCryptoProvider)
 					{
 						try
 						{
@@ -2639,7 +2639,7 @@ namespace SshTransport
 						}
 					}
 					incomingMac = null;
-					if (CryptoProvider.H() is ManagedCryptoProvider)
+					if (CryptoProvider.GetInstance() is ManagedCryptoProvider)
 					{
 						try
 						{
@@ -3749,9 +3749,9 @@ namespace SshTransport
 							inflated = 0;
 							do
 							{
-								inflated += decompressor.c(decompressBuffer, inflated, decompressBuffer.Length - inflated);
+								inflated += decompressor.Read(decompressBuffer, inflated, decompressBuffer.Length - inflated);
 							}
-							while (decompressor.w() > 0);
+							while (decompressor.GetAvailable() > 0);
 
 							payload = ByteUtil.CopyRange(decompressBuffer, 0, inflated);
 						}

@@ -138,19 +138,19 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// What the SSH layer can use here: H gives the provider; f tells a cipher family (AES, 3DES),
-	/// j a key type (RSA, DSA, ECC), E an HMAC (HMACSHA1, HMACMD5, HMACSHA256, HMACSHA512,
+	/// What the SSH layer can use here: GetInstance gives the provider; SupportsCipher tells a cipher family (AES, 3DES),
+	/// SupportsKeyType a key type (RSA, DSA, ECC), SupportsMac an HMAC (HMACSHA1, HMACMD5, HMACSHA256, HMACSHA512,
 	/// HMACRIPEMD160) that the framework serves.
 	/// </summary>
 	internal class CryptoProvider
 	{
 		private static readonly CryptoProvider instance = new CryptoProvider();
 
-		public static CryptoProvider H() { return instance; }
+		public static CryptoProvider GetInstance() { return instance; }
 
-		public bool f(string cipher) { return cipher == "AES" || cipher == "3DES"; }
-		public bool j(string keyType) { return keyType == "RSA" || keyType == "DSA" || keyType == "ECC"; }
-		public bool E(string mac)
+		public bool SupportsCipher(string cipher) { return cipher == "AES" || cipher == "3DES"; }
+		public bool SupportsKeyType(string keyType) { return keyType == "RSA" || keyType == "DSA" || keyType == "ECC"; }
+		public bool SupportsMac(string mac)
 		{
 			return mac == "HMACSHA1" || mac == "HMACMD5" || mac == "HMACSHA256" || mac == "HMACSHA512" || mac == "HMACRIPEMD160";
 		}
@@ -168,9 +168,9 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// The AEAD cipher of the aes-gcm@openssh.com packets (K): xF the key, xs the nonce, U the
-	/// additional data, n and V the tag size in bits, X the tag a decryption must match. The
-	/// ChaCha20-Poly1305 variant (V(dfe)) is not offered (CryptoProvider reports it unavailable).
+	/// The AEAD cipher of the aes-gcm@openssh.com packets (Create()): the key, the nonce, the
+	/// additional data, the tag size in bits, the tag a decryption must match. The
+	/// ChaCha20-Poly1305 variant (Create(dfe)) is not offered (CryptoProvider reports it unavailable).
 	/// </summary>
 	internal class SymmetricCipher
 	{
@@ -182,19 +182,19 @@ namespace SshTransport
 		internal byte[] ExpectedTag;
 		internal int TagBits = 128;
 
-		public static SymmetricCipher K() { return new SymmetricCipher(); }
+		public static SymmetricCipher Create() { return new SymmetricCipher(); }
 
-		public static SymmetricCipher V(int kind)
+		public static SymmetricCipher Create(int kind)
 		{
 			throw new CryptographicException("ChaCha20-Poly1305 is not available in this build.");
 		}
 
-		public void xF(byte[] key) { Key = (byte[])key.Clone(); }
-		public void xs(byte[] nonce) { Nonce = nonce == null ? null : (byte[])nonce.Clone(); }
-		public void U(byte[] aad) { Aad = (byte[])aad.Clone(); }
-		public void X(byte[] tag) { ExpectedTag = (byte[])tag.Clone(); }
-		public void n(int bits) { TagBits = bits; }
-		public int V() { return TagBits; }
+		public void SetKey(byte[] key) { Key = (byte[])key.Clone(); }
+		public void SetNonce(byte[] nonce) { Nonce = nonce == null ? null : (byte[])nonce.Clone(); }
+		public void SetAad(byte[] aad) { Aad = (byte[])aad.Clone(); }
+		public void SetExpectedTag(byte[] tag) { ExpectedTag = (byte[])tag.Clone(); }
+		public void SetTagBits(int bits) { TagBits = bits; }
+		public int GetTagBits() { return TagBits; }
 
 		public CipherTransform CreateEncryptor() { return new CipherTransform(this, true); }
 		public CipherTransform CreateDecryptor() { return new CipherTransform(this, false); }
@@ -202,7 +202,7 @@ namespace SshTransport
 
 	/// <summary>
 	/// One AES-GCM operation (the package's GCM mode): TransformFinalBlock encrypts or decrypts the
-	/// body (a decryption checks the tag); MB gives the tag of an encryption.
+	/// body (a decryption checks the tag); GetTag gives the tag of an encryption.
 	/// </summary>
 	internal class CipherTransform
 	{
@@ -228,7 +228,7 @@ namespace SshTransport
 			return ByteUtil.CopyRange(output, 0, count);
 		}
 
-		public byte[] MB() { return tag; }
+		public byte[] GetTag() { return tag; }
 	}
 
 	/// <summary>
@@ -306,7 +306,7 @@ namespace SshTransport
 			while (status == JZlib.Z_OK && (inflater.avail_in > 0 || inflater.avail_out == 0));
 		}
 
-		public int c(byte[] buffer, int offset, int count)
+		public int Read(byte[] buffer, int offset, int count)
 		{
 			byte[] data = pending.GetBuffer();
 			int available = (int)pending.Length - pendingRead;
@@ -317,6 +317,6 @@ namespace SshTransport
 			return copied;
 		}
 
-		public int w() { return (int)pending.Length - pendingRead; }
+		public int GetAvailable() { return (int)pending.Length - pendingRead; }
 	}
 }
