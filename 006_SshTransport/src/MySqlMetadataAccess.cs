@@ -309,7 +309,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			}
 		}
 		ColumnInfo[] result;
-		result = columns.K();
+		result = columns.ToArray();
 		return result;
 	}
 
@@ -941,11 +941,11 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 				}
 				try
 				{
-					int successIndex = metadata.H("Success", (string)null);
-					int statusCodeIndex = metadata.H("ErrorStatusCode", (string)null);
-					int errorMessageIndex = metadata.H("ErrorMessage", (string)null);
+					int successIndex = metadata.IndexOfColumn("Success", (string)null);
+					int statusCodeIndex = metadata.IndexOfColumn("ErrorStatusCode", (string)null);
+					int errorMessageIndex = metadata.IndexOfColumn("ErrorMessage", (string)null);
 					// -1 means no key column, so Id is left out of the rows below.
-					int keyIndex = SecurityHelpers.IsNullOrEmpty(keyColumn) ? -1 : metadata.H(keyColumn, (string)null);
+					int keyIndex = SecurityHelpers.IsNullOrEmpty(keyColumn) ? -1 : metadata.IndexOfColumn(keyColumn, (string)null);
 					while (resultSet.Next())
 					{
 						MetadataRow row = RowFactory.Create();
@@ -1283,25 +1283,25 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 		check = !SecurityHelpers.HasLikeWildcard(this.schemaNamePattern, null) || this.schemaNamePattern == null;
 		if (!check)
 		{
-			columns.G(5, this.schemaNamePattern, "SchemaName");
+			columns.FilterLike(5, this.schemaNamePattern, "SchemaName");
 		}
 		check = !SecurityHelpers.HasLikeWildcard(this.tableNamePattern, null) || this.tableNamePattern == null;
 		if (!check)
 		{
-			columns.G(5, this.tableNamePattern, "TableName");
+			columns.FilterLike(5, this.tableNamePattern, "TableName");
 		}
 		check = !SecurityHelpers.HasLikeWildcard(this.columnNamePattern, null) || this.columnNamePattern == null;
 		if (!check)
 		{
-			columns.G(5, this.columnNamePattern, "ColumnName");
+			columns.FilterLike(5, this.columnNamePattern, "ColumnName");
 		}
 		string pseudoColumns = connection.GetConnectionProperty("PseudoColumns");
 		var pseudoColumnRules = ColumnDefinitionFactory.GetPseudoColumns(pseudoColumns, tableName);
 		ParameterCollection<MetadataRow> rows = new ParameterCollection<MetadataRow>();
-		for (int index = 0; index < columns.f(); index++)
+		for (int index = 0; index < columns.GetCount(); index++)
 		{
 			MetadataRow row = RowFactory.Create();
-			ColumnInfo column = columns.c(index);
+			ColumnInfo column = columns.GetAt(index);
 			bool isPseudoColumn = SecurityHelpers.ParseBool(column.GetExtraInfo("IsPseudoColumn"), false);
 			// When IsPseudoColumn is requested, only pseudo columns are returned. Otherwise
 			// ordinary columns are returned, plus only those pseudo columns that the PseudoColumns
@@ -1338,7 +1338,7 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 			check = columnName != null;
 			if (check)
 			{
-				check = SecurityHelpers.MatchesWildcard(columnName, columns.H(index));
+				check = SecurityHelpers.MatchesWildcard(columnName, columns.GetColumnName(index));
 				if (!check)
 				{
 					continue;
@@ -1485,17 +1485,17 @@ internal class MySqlMetadataAccess : ProxyIDataAccess, IQueryEvaluation
 	{
 		ColumnInfoSet columns = connection.ListColumnSet(catalog, schema, tableName);
 		ColumnInfoSet keys = new ColumnInfoSet();
-		ColumnInfo[] items = columns.K();
+		ColumnInfo[] items = columns.ToArray();
 		for (int index = 0; index < items.Length; index++)
 		{
 			ColumnInfo column = items[index];
 			bool isKey = column.GetIsKey();
 			if (isKey)
 			{
-				keys.f(column);
+				keys.Add(column);
 			}
 		}
-		ParameterCollection<MetadataRow> result = FormatPrimaryKeys(keys.K());
+		ParameterCollection<MetadataRow> result = FormatPrimaryKeys(keys.ToArray());
 		return result;
 	}
 

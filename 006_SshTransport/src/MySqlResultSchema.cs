@@ -30,10 +30,10 @@ namespace SshTransport
       if ( schema != null )
       {
         // With a null schema the column list is empty.
-        for ( int i = 0 ; i < schema.f() ; i++ )
+        for ( int i = 0 ; i < schema.GetCount() ; i++ )
         {
-          if ( schema.m(i) )
-            list.Add(((TypedColumnSource<ColumnInfo>)schema).K(i));
+          if ( schema.HasValueAt(i) )
+            list.Add(((TypedColumnSource<ColumnInfo>)schema).GetAt(i));
         }
       }
 

@@ -489,7 +489,7 @@ namespace SshTransport
 			ColumnInfoSet columns = table == null ? null : tables.Get(table.ToLower());
 			if (columns == null) foreach (ColumnInfoSet c in tables.Values) { columns = c; break; }
 			if (columns == null) return null;
-			int index = columns.H(column, null);
+			int index = columns.IndexOfColumn(column, null);
 			if (index < 0) throw ErrorFactory.c(400, "The column [" + column + "] does not exist in the table [" + table + "].");
 			return columns[index];
 		}
@@ -538,11 +538,11 @@ namespace SshTransport
 			if (!every) foreach (SqlColumn c in select.GetColumns()) if (c is SqlWildcardColumn) every = true;
 			if (every)
 			{
-				columns = all.K();
+				columns = all.ToArray();
 				return;
 			}
 			List<ColumnInfo> chosen = new List<ColumnInfo>();
-			foreach (SqlColumn c in select.GetColumns()) chosen.Add(all[all.H(c.GetColumnName(), null)]);
+			foreach (SqlColumn c in select.GetColumns()) chosen.Add(all[all.IndexOfColumn(c.GetColumnName(), null)]);
 			columns = chosen.ToArray();
 		}
 

@@ -45,16 +45,16 @@ namespace SshTransport
 	}
 
 	/// <summary>
-	/// Columns of one kind: f counts them, K gives one, m tells whether one is set.
+	/// Columns of one kind: GetCount counts them, GetAt gives one, HasValueAt tells whether one is set.
 	/// </summary>
 	internal class TypedColumnSource<T> : List<T> where T : class
 	{
 		public TypedColumnSource() { }
 		public TypedColumnSource(T[] items) { if (items != null) AddRange(items); }
 
-		public int f() { return Count; }
-		public T K(int index) { return this[index]; }
-		public bool m(int index) { return this[index] != null; }
+		public int GetCount() { return Count; }
+		public T GetAt(int index) { return this[index]; }
+		public bool HasValueAt(int index) { return this[index] != null; }
 	}
 
 	/// <summary>
@@ -65,16 +65,13 @@ namespace SshTransport
 		public ColumnInfoSet() { }
 		public ColumnInfoSet(ColumnInfo[] columns) : base(columns) { }
 
-		public ColumnInfo[] K() { return ToArray(); }
-		public void f(ColumnInfo column) { Add(column); }
-		public ColumnInfo c(int index) { return this[index]; }
-		public string H(int index) { return this[index].GetColumnName(); }
+		public string GetColumnName(int index) { return this[index].GetColumnName(); }
 
 		/// <summary>The place of a column by name (any case), -1 when there is none.</summary>
-		public int H(string name, string table) { return FindIndex(delegate(ColumnInfo c) { return PathHelpers.EqualsIgnoreCase(c.GetColumnName(), name); }); }
+		public int IndexOfColumn(string name, string table) { return FindIndex(delegate(ColumnInfo c) { return PathHelpers.EqualsIgnoreCase(c.GetColumnName(), name); }); }
 
 		/// <summary>Keeps the columns whose field (SchemaName, TableName, ColumnName) matches the LIKE pattern.</summary>
-		public void G(int kind, string pattern, string field) { LikeFilter.Apply(this, pattern, delegate(ColumnInfo c) { return field == "SchemaName" ? c.GetSchemaName() : field == "TableName" ? c.GetTableName() : c.GetColumnName(); }); }
+		public void FilterLike(int kind, string pattern, string field) { LikeFilter.Apply(this, pattern, delegate(ColumnInfo c) { return field == "SchemaName" ? c.GetSchemaName() : field == "TableName" ? c.GetTableName() : c.GetColumnName(); }); }
 
 		/// <summary>Whether the column at the index is a key column (sys_tablecolumns with IsKey).</summary>
 		bool ColumnFilter.m(int index) { return this[index].GetIsKey(); }
