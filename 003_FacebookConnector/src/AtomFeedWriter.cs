@@ -24,11 +24,11 @@ namespace FacebookConnector
       {
         dt.p("").Set("Content-Type", "application/xml;charset=utf-8");
 
-        buffer.Fg("<?xml version=\"1.0\" encoding=\"UTF-8\"?>\r\n");
-        buffer.Fg("<error xmlns=\"http://schemas.microsoft.com/ado/2007/08/dataservices/metadata\">\r\n");
-        buffer.Fg(Indent + "<code>" + PathUtil.EscapeXml(e.GetCode()) + "</code>\r\n");
-        buffer.Fg(Indent + "<message xml:lang=\"en-US\">" + PathUtil.EscapeXml(e.k()) + "</message>\r\n");
-        buffer.Fg ("</error>");
+        buffer.Append("<?xml version=\"1.0\" encoding=\"UTF-8\"?>\r\n");
+        buffer.Append("<error xmlns=\"http://schemas.microsoft.com/ado/2007/08/dataservices/metadata\">\r\n");
+        buffer.Append(Indent + "<code>" + PathUtil.EscapeXml(e.GetCode()) + "</code>\r\n");
+        buffer.Append(Indent + "<message xml:lang=\"en-US\">" + PathUtil.EscapeXml(e.k()) + "</message>\r\n");
+        buffer.Append ("</error>");
 
         FlushResponse(dt, 400);
 
@@ -39,7 +39,7 @@ namespace FacebookConnector
     public void CloseFeed(ExecutionContext context)
     { 
       if (started)
-        buffer.Fg("</" + title + ">");
+        buffer.Append("</" + title + ">");
 
       if (metadata.apo.y() <= 0)
         FlushResponse (context, 204);
@@ -77,15 +77,15 @@ namespace FacebookConnector
     { 
       if (!started)
       {
-        buffer.Fg("<?xml version=\"1.0\" encoding=\"UTF-8\"?>\r\n");
-        buffer.Fg("<" + title + " xmlns=\"http://www.w3.org/2005/Atom\" ");
-        buffer.Fg("xmlns:m=\"http://schemas.microsoft.com/ado/2007/08/dataservices/metadata\" >\r\n");
+        buffer.Append("<?xml version=\"1.0\" encoding=\"UTF-8\"?>\r\n");
+        buffer.Append("<" + title + " xmlns=\"http://www.w3.org/2005/Atom\" ");
+        buffer.Append("xmlns:m=\"http://schemas.microsoft.com/ado/2007/08/dataservices/metadata\" >\r\n");
 
         started = true;
       }
 
       string ctype = "\"Internal" + container + "Schema." + title + "Output\"";
-      buffer.Fg(Indent + "<element m:type=" + ctype + ">\r\n");
+      buffer.Append(Indent + "<element m:type=" + ctype + ">\r\n");
 
       for (int i = 0; i < metadata.apo.y(); i++)
       {
@@ -96,15 +96,15 @@ namespace FacebookConnector
 
         if (nval != null)
         {
-          buffer.Fg(Indent2 + "<" + name + ">");
-          buffer.Fg(PathUtil.EscapeXml(nval));
-          buffer.Fg("</" + name + ">\r\n");
+          buffer.Append(Indent2 + "<" + name + ">");
+          buffer.Append(PathUtil.EscapeXml(nval));
+          buffer.Append("</" + name + ">\r\n");
         }
         else
-          buffer.Fg(Indent2 + "<" + name + " m:null=\"true\"/>\r\n");
+          buffer.Append(Indent2 + "<" + name + " m:null=\"true\"/>\r\n");
       }
 
-      buffer.Fg(Indent + "</element>\r\n");
+      buffer.Append(Indent + "</element>\r\n");
 
       pendingRows++;
 

@@ -6,14 +6,14 @@ namespace FacebookConnector {
 		public string GetDescription() { return GetInputDescription(); }
 		public string GetInputDescription() {
 			var sb = new StringAppender();
-			sb.Fg("<mirorel:info desc='Generate user authorization url.'>");
-			sb.Fg("<input name='Scope' desc='The specific permissions request from the user.'/>");
-			sb.Fg("<input name='Auth_Type' desc='An optional parameter to pass Facebook. Set the value to rerequest to request the same permissions again if the user declined some of them.'/>");
-			sb.Fg("<input name='client_id' required='true' desc='The client id.'/>");
-			sb.Fg("<input name='callback_url' desc='The callback URL.'/>");
-			sb.Fg("<input name='grant_type' values='Code,Implicit' default='Code' desc='Authorization grant type. Only available for OAUTH v2.0.'/>");
-			sb.Fg("<output name='url' desc='The URL used to be user authorization.'/>");
-			sb.Fg("</mirorel:info>");
+			sb.Append("<mirorel:info desc='Generate user authorization url.'>");
+			sb.Append("<input name='Scope' desc='The specific permissions request from the user.'/>");
+			sb.Append("<input name='Auth_Type' desc='An optional parameter to pass Facebook. Set the value to rerequest to request the same permissions again if the user declined some of them.'/>");
+			sb.Append("<input name='client_id' required='true' desc='The client id.'/>");
+			sb.Append("<input name='callback_url' desc='The callback URL.'/>");
+			sb.Append("<input name='grant_type' values='Code,Implicit' default='Code' desc='Authorization grant type. Only available for OAUTH v2.0.'/>");
+			sb.Append("<output name='url' desc='The URL used to be user authorization.'/>");
+			sb.Append("</mirorel:info>");
 			return sb.ToString();
 		}
 

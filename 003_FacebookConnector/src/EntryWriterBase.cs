@@ -61,7 +61,7 @@ namespace FacebookConnector
   	protected internal void WriteKeyPredicate(ResultRow row)
     {
       KeyBuffer.X(0);
-      KeyBuffer.Fg("(");
+      KeyBuffer.Append("(");
 
       if (keyName != null && !PathUtil.IsNullOrEmpty(row.GetValue(keyName)))
         KeyValue = PathUtil.EscapeXml(row.GetValue(keyName));
@@ -71,11 +71,11 @@ namespace FacebookConnector
       string type = (keyName != null ? MapPropertyType(keyName.ToLower()) : "");
 
       if (type.ToLower().Equals("string"))
-        KeyBuffer.Fg("'" + PathUtil.EscapeXml(KeyValue) + "'");
+        KeyBuffer.Append("'" + PathUtil.EscapeXml(KeyValue) + "'");
       else
-        KeyBuffer.Fg(KeyValue);
+        KeyBuffer.Append(KeyValue);
 
-      KeyBuffer.Fg(")");
+      KeyBuffer.Append(")");
     }
 
     public void Complete(ExecutionContext context)
@@ -149,11 +149,11 @@ namespace FacebookConnector
 
       if (formatAsEntry && entryAttributes != null)
       {
-        entryAttributes.Fg(" xmlns:d=\"http://schemas.microsoft.com/ado/2007/08/dataservices\"");
-        entryAttributes.Fg("").Fg("http://www.w3.org/2005/Atom").Fg("\"");
-        entryAttributes.Fg("").Fg("http://schemas.microsoft.com/ado/2007/08/dataservices/metadata").Fg("\"");
-        entryAttributes.Fg("").Fg("http://www.vendor.example/ns?Ops/v2/").Fg("\"");
-        entryAttributes.Fg(" xml:base=\"").Fg(BaseUri).Fg("\"");
+        entryAttributes.Append(" xmlns:d=\"http://schemas.microsoft.com/ado/2007/08/dataservices\"");
+        entryAttributes.Append("").Append("http://www.w3.org/2005/Atom").Append("\"");
+        entryAttributes.Append("").Append("http://schemas.microsoft.com/ado/2007/08/dataservices/metadata").Append("\"");
+        entryAttributes.Append("").Append("http://www.vendor.example/ns?Ops/v2/").Append("\"");
+        entryAttributes.Append(" xml:base=\"").Append(BaseUri).Append("\"");
       }
 
       string select = RequestParams.BS("odata:select", true);
@@ -286,11 +286,11 @@ namespace FacebookConnector
       {
         context.p("").Set("Content-Type", "application/xml;charset=utf-8");
 
-        Output.Fg("<?xml version=\"1.0\" encoding=\"UTF-8\"?>\r\n");
-        Output.Fg("<error xmlns=\"http://schemas.microsoft.com/ado/2007/08/dataservices/metadata\">\r\n");
-        Output.Fg("<code>" + PathUtil.EscapeXml(error.GetCode()) + "</code>\r\n");
-        Output.Fg("<message>" + PathUtil.EscapeXml(error.k()) + "</message>\r\n");
-        Output.Fg ("</error>");
+        Output.Append("<?xml version=\"1.0\" encoding=\"UTF-8\"?>\r\n");
+        Output.Append("<error xmlns=\"http://schemas.microsoft.com/ado/2007/08/dataservices/metadata\">\r\n");
+        Output.Append("<code>" + PathUtil.EscapeXml(error.GetCode()) + "</code>\r\n");
+        Output.Append("<message>" + PathUtil.EscapeXml(error.k()) + "</message>\r\n");
+        Output.Append ("</error>");
 
         FlushResponse(context);
 
@@ -301,36 +301,36 @@ namespace FacebookConnector
 
     protected internal virtual void WriteFeedHeader(ExecutionContext context, ResultRow row)
     {
-      Output.Fg("<?xml version=\"1.0\" encoding=\"UTF-8\"?>\r\n");
-      Output.Fg("<feed xmlns=\"http://www.w3.org/2005/Atom\" ");
-      Output.Fg("xml:base=\"" + BaseUri + "\" ");
-      Output.Fg("xmlns:m=\"http://schemas.microsoft.com/ado/2007/08/dataservices/metadata\" ");
-      Output.Fg("xmlns:info=\"http://www.vendor.example/ns?Ops/v2/\" ");
-      Output.Fg("xmlns:d=\"http://schemas.microsoft.com/ado/2007/08/dataservices\"");
-      Output.Fg(">\r\n");
-      Output.Fg(Indent + "<title type=\"text\">");
-      Output.Fg(EntityName);
-      Output.Fg("</title>\r\n");
-      Output.Fg(Indent + "<id>" + BaseUri + EntityName + "/</id>\r\n");
+      Output.Append("<?xml version=\"1.0\" encoding=\"UTF-8\"?>\r\n");
+      Output.Append("<feed xmlns=\"http://www.w3.org/2005/Atom\" ");
+      Output.Append("xml:base=\"" + BaseUri + "\" ");
+      Output.Append("xmlns:m=\"http://schemas.microsoft.com/ado/2007/08/dataservices/metadata\" ");
+      Output.Append("xmlns:info=\"http://www.vendor.example/ns?Ops/v2/\" ");
+      Output.Append("xmlns:d=\"http://schemas.microsoft.com/ado/2007/08/dataservices\"");
+      Output.Append(">\r\n");
+      Output.Append(Indent + "<title type=\"text\">");
+      Output.Append(EntityName);
+      Output.Append("</title>\r\n");
+      Output.Append(Indent + "<id>" + BaseUri + EntityName + "/</id>\r\n");
 
-      Output.Fg(Indent + "<updated>");
+      Output.Append(Indent + "<updated>");
 
       if (RequestParams.BS("atom:updated", true) == null)
-        Output.Fg(PathUtil.UtcNow());
+        Output.Append(PathUtil.UtcNow());
       else
-        Output.Fg(RequestParams.BS("atom:updated", true));
+        Output.Append(RequestParams.BS("atom:updated", true));
 
-      Output.Fg("</updated>\r\n");
+      Output.Append("</updated>\r\n");
 
       if (metadata != null)
-        Output.Fg(metadata.U());
+        Output.Append(metadata.U());
 
-      Output.Fg(Indent + "<link rel=\"self\" title=\"" + EntityName + "\" href=\"" + EntityName + "\" />\r\n");
+      Output.Append(Indent + "<link rel=\"self\" title=\"" + EntityName + "\" href=\"" + EntityName + "\" />\r\n");
 
       string nCount = RequestParams.BS("odata:count", true);
 
       if (!PathUtil.IsNullOrEmpty(nCount))
-        Output.Fg(Indent + "<m:count>" + nCount + "</m:count>");
+        Output.Append(Indent + "<m:count>" + nCount + "</m:count>");
     }
 
     protected internal virtual void AppendEntry(ExecutionContext context, ResultRow row)
@@ -354,7 +354,7 @@ namespace FacebookConnector
       }
       else
       {
-        Output.Fg (ComposeEntry (context, row));
+        Output.Append (ComposeEntry (context, row));
 
         EntriesWritten++;
 
@@ -373,14 +373,14 @@ namespace FacebookConnector
         string nextUrl = context.f ().GetValue ("odata:nexturl");
 
         if (nextUrl != null)
-          Output.Fg("<link rel=\"next\" href=\"").Fg(nextUrl.Replace("&", "&amp;")).Fg ("\" />\r\n");
+          Output.Append("<link rel=\"next\" href=\"").Append(nextUrl.Replace("&", "&amp;")).Append ("\" />\r\n");
 
-        Output.Fg ("</feed>\r\n");
+        Output.Append ("</feed>\r\n");
         FlushResponse (context);
       }
       else if (entryCaptured)
       {
-        Output.Fg (singleEntry);
+        Output.Append (singleEntry);
         FlushResponse(context);
       }
     }
@@ -392,26 +392,26 @@ namespace FacebookConnector
       WriteKeyPredicate (row);
 
       if (!formatAsEntry)
-        entryBuffer.Fg ("<entry>\n");
+        entryBuffer.Append ("<entry>\n");
       else
       {
-        entryBuffer.Fg ("<entry");
-        entryBuffer.Fg (entryAttributes.ToString ());
-        entryBuffer.Fg (">\n");
+        entryBuffer.Append ("<entry");
+        entryBuffer.Append (entryAttributes.ToString ());
+        entryBuffer.Append (">\n");
 
         SetLocationHeader(context, KeyBuffer.ToString());
       }
 
-      entryBuffer.Fg("<title>").Fg(KeyValue).Fg ("</title>");
-      entryBuffer.Fg("<id>").Fg(PathUtil.EscapeXml (BaseUri) + PathUtil.EscapeXml (EntityName) + KeyBuffer.ToString ()).Fg("</id>");
+      entryBuffer.Append("<title>").Append(KeyValue).Append ("</title>");
+      entryBuffer.Append("<id>").Append(PathUtil.EscapeXml (BaseUri) + PathUtil.EscapeXml (EntityName) + KeyBuffer.ToString ()).Append("</id>");
 
       if (container != null && container.Length > 0)
-        entryBuffer.Fg("<category term=\"Internal" + container + "Schema." + EntityName + "\" scheme=\"http://schemas.microsoft.com/ado/2007/08/dataservices/scheme\" />");
+        entryBuffer.Append("<category term=\"Internal" + container + "Schema." + EntityName + "\" scheme=\"http://schemas.microsoft.com/ado/2007/08/dataservices/scheme\" />");
 
       if (keyName != null && !StringHelper.Df (row.GetValue (keyName)))
-        entryBuffer.Fg ("<link rel=\"edit\" title=\"").Fg(EntityName).Fg("\" href=\"").Fg(EntityName).Fg(KeyBuffer.ToString()).Fg ("\"/>");
+        entryBuffer.Append ("<link rel=\"edit\" title=\"").Append(EntityName).Append("\" href=\"").Append(EntityName).Append(KeyBuffer.ToString()).Append ("\"/>");
 
-      entryBuffer.Fg("<content type=\"application/xml\">\n").Fg("\t\t<m:properties>\n");
+      entryBuffer.Append("<content type=\"application/xml\">\n").Append("\t\t<m:properties>\n");
 
       KeyEnumerator iter = this.PropertyMap.C();
 
@@ -426,14 +426,14 @@ namespace FacebookConnector
           string edmval = ResolveEdmType (name);
           name = MapPropertyName (name);
 
-          entryBuffer.Fg("<d:").Fg(name);
+          entryBuffer.Append("<d:").Append(name);
 
           if (!PathUtil.IsNullOrEmpty (edmval))
           {
-            entryBuffer.Fg(" m:type=\"").Fg(edmval).Fg("\"");
+            entryBuffer.Append(" m:type=\"").Append(edmval).Append("\"");
 
             if (val == null)
-              entryBuffer.Fg (" m:null=\"true\"");
+              entryBuffer.Append (" m:null=\"true\"");
             else if (edmval.Equals (EdmDateTime))
             {
               FacebookDate dateVal = FacebookDate.J (val, false, System.Globalization.CultureInfo.InvariantCulture);
@@ -447,15 +447,15 @@ namespace FacebookConnector
           }
 
           if (val == null)
-            entryBuffer.Fg ("/>");
+            entryBuffer.Append ("/>");
           else
-            entryBuffer.Fg(">").Fg(PathUtil.EscapeXml(val)).Fg("</d:").Fg(name).Fg(">");
+            entryBuffer.Append(">").Append(PathUtil.EscapeXml(val)).Append("</d:").Append(name).Append(">");
         }
       }
 
-     entryBuffer.Fg ("\t\t</m:properties>\n");
-     entryBuffer.Fg ("</content>\n");
-     entryBuffer.Fg ("</entry>");
+     entryBuffer.Append ("\t\t</m:properties>\n");
+     entryBuffer.Append ("</content>\n");
+     entryBuffer.Append ("</entry>");
 
      string ret = entryBuffer.ToString();
      return ret;

@@ -451,16 +451,16 @@ namespace FacebookConnector
 				while (keys.Fu()) {
 					string key = (string) keys.Fm();
 					string value = (string)this.headers.t(key);
-					headerText.Fg(key);
-					headerText.Fg(": ");
+					headerText.Append(key);
+					headerText.Append(": ");
 					if (StringHelper.Df(value)) {
 						// An empty header value is sent as a literal pair of quotes, so the header
 						// line is not left without a value.
-						headerText.Fg("\"\"");
+						headerText.Append("\"\"");
 					} else {
-						headerText.Fg(value);
+						headerText.Append(value);
 					}
-					headerText.Fg("\r\n");
+					headerText.Append("\r\n");
 				}
 				
 				// Drops the trailing CRLF added after the last header.
@@ -718,44 +718,44 @@ namespace FacebookConnector
 					LogManager.D(this.requestTag).D(2, "[Response] {0}", httpClient.R());
 	
 					StringAppender log = new StringAppender();
-					log.Fg(StringHelper.Df(this.cacheKey) ? "" : "\t[Connection: " + this.cacheKey + "]\t");
-					log.Fg("[Request]\r\n[HTTP Headers]\r\n");
-					log.Fg("HTTP Auth Scheme: ").Fg(httpClient.V());
-					log.Fg("\r\nUser: ").Fg(httpClient.t());
+					log.Append(StringHelper.Df(this.cacheKey) ? "" : "\t[Connection: " + this.cacheKey + "]\t");
+					log.Append("[Request]\r\n[HTTP Headers]\r\n");
+					log.Append("HTTP Auth Scheme: ").Append(httpClient.V());
+					log.Append("\r\nUser: ").Append(httpClient.t());
 					// The password is logged with each character replaced by "*", so only its
 					// length shows.
-					log.Fg("\r\nPassword: ").Fg(StringHelper.f(httpClient.W(), ".", "*")).Fg("\r\n");
+					log.Append("\r\nPassword: ").Append(StringHelper.f(httpClient.W(), ".", "*")).Append("\r\n");
 
 					// Auth scheme 4 is the value set for "ntlm" above.
 					if (httpClient.V() == 4 && StringHelper.Df(httpClient.t()) && StringHelper.Df(httpClient.W())) {
-						log.Fg("NTLM: User and password were not specified, using credentials from the credential cache.\r\n");
+						log.Append("NTLM: User and password were not specified, using credentials from the credential cache.\r\n");
 						if (this.responseCode == 401) {
-							log.Fg("NTLM: The server requested authentication but credentials were not specified and none were found in credential cache.\r\n");
+							log.Append("NTLM: The server requested authentication but credentials were not specified and none were found in credential cache.\r\n");
 						}
 					}
 
-					log.Fg(httpClient.mq("SentHeaders"));
+					log.Append(httpClient.mq("SentHeaders"));
 					// Raw request and response bodies are logged only when sendCookies is set or
 					// retryCount is 4 or more.
 					if (this.sendCookies || this.retryCount >= 4) {
 						byte[] buffer = httpClient.b();
 						if (buffer != null) {
-							log.Fg(StringHelper.Tc(buffer));
+							log.Append(StringHelper.Tc(buffer));
 						}
 					}
-					log.Fg("\r\n");
+					log.Append("\r\n");
 					LogManager.D(this.requestTag).h(3, log.ToString());
 					// Resets the builder, so the response log is written as a separate entry from
 					// the request log.
 					log.N(0);
 	
-					log.Fg(StringHelper.Df(this.cacheKey) ? "" : "\t[Connection: " + this.cacheKey + "]\t");
-					log.Fg("[Response]\r\n[HTTP Headers]\r\n").Fg(httpClient.R()).Fg("\r\n").Fg(httpClient.y());
+					log.Append(StringHelper.Df(this.cacheKey) ? "" : "\t[Connection: " + this.cacheKey + "]\t");
+					log.Append("[Response]\r\n[HTTP Headers]\r\n").Append(httpClient.R()).Append("\r\n").Append(httpClient.y());
 	
 					if (this.sendCookies || this.retryCount >= 4) {
 						byte[] buffer = httpClient.q();
 						if (buffer != null) {
-							log.Fg(StringHelper.Tc(buffer));
+							log.Append(StringHelper.Tc(buffer));
 						}
 					}
 					LogManager.D(this.requestTag).h(3, log.ToString());
@@ -796,14 +796,14 @@ namespace FacebookConnector
 			StringAppender status = new StringAppender();
 			// Formats a status line such as "HTTP/1.1 200 OK" from the values captured by OnStart,
 			// OnStatus or OnError.
-			status.Fg("HTTP/").Fg(responseVersion).Fg(" ").Fg(code).Fg(" ").Fg(this.responseMessage);
+			status.Append("HTTP/").Append(responseVersion).Append(" ").Append(code).Append(" ").Append(this.responseMessage);
 			return status.ToString();
 		}
 
 		public override string ResponseUrl() {
 			int code = this.responseCode;
 			StringAppender status = new StringAppender();
-			status.Fg("HTTP/").Fg(responseVersion).Fg(" ").Fg(code).Fg(" ").Fg(this.responseMessage);
+			status.Append("HTTP/").Append(responseVersion).Append(" ").Append(code).Append(" ").Append(this.responseMessage);
 			return status.ToString();
 		}
 
@@ -851,11 +851,11 @@ namespace FacebookConnector
 					this.CreateBoundary();
 				}
 				
-				retVal.Fg(disposition);
-				retVal.Fg(StringHelper.Dc((string)parameterCollection.t(name)));
-				retVal.Fg('\n');
-				retVal.Fg(StringHelper.DE(this.requestData, encodingName));
-				retVal.Fg('\n');
+				retVal.Append(disposition);
+				retVal.Append(StringHelper.Dc((string)parameterCollection.t(name)));
+				retVal.Append('\n');
+				retVal.Append(StringHelper.DE(this.requestData, encodingName));
+				retVal.Append('\n');
 			}
 			
 			return retVal.ToString();

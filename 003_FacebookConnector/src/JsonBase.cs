@@ -183,19 +183,19 @@ namespace FacebookConnector {
 					// bracketed text is kept as a plain path segment, so "a['b']" and "a/b" can
 					// resolve alike.
 					if (StringHelper.DV(index.ToString()) || index.ToString().ToLower().Equals("i")) {
-						result.Fg("[").Fg(index.ToString()).Fg("]");
+						result.Append("[").Append(index.ToString()).Append("]");
 					} else {
-						result.Fg("/").Fg(index.ToString().Trim('\'', '"'));
+						result.Append("/").Append(index.ToString().Trim('\'', '"'));
 					}
 					index.X(0);
 				} else if (inIndex) {
-					index.Fg(ch);
+					index.Append(ch);
 				} else if (ch == '\\' || ch == '.') {
-					result.Fg("/");
+					result.Append("/");
 				} else if (i > 0 && ch == '/' && path[i - 1] == '/') {
 					continue;
 				} else {
-					result.Fg(ch);
+					result.Append(ch);
 				}
 			}
 			path = result.ToString();
@@ -218,7 +218,7 @@ namespace FacebookConnector {
 			int position = path.IndexOf("[0]");
 			result.X(0);
 			while (position > 0) {
-				result.Fg(StringOps.Substring(path, start, position));
+				result.Append(StringOps.Substring(path, start, position));
 				bool dropIndex;
 				// With keepTrailingIndex set, a "[0]" at the very end is kept, so column maps can
 				// target the first item of an array explicitly.
@@ -229,12 +229,12 @@ namespace FacebookConnector {
 					dropIndex = false;
 				}
 				if (!dropIndex) {
-					result.Fg("[0]");
+					result.Append("[0]");
 				}
 				start = position + 3;
 				position = path.IndexOf("[0]", start);
 				if (position < 0) {
-					result.Fg(StringOps.Substring(path, start));
+					result.Append(StringOps.Substring(path, start));
 				}
 			}
 			if (result.D() > 0) {
@@ -410,12 +410,12 @@ namespace FacebookConnector {
 				// Several scalars for one key are joined by the delimiter. This is how delimited
 				// push mode builds "a,b,c".
 				if (ValueBuffer.D() > 0) {
-					ValueBuffer.Fg(delimiter);
+					ValueBuffer.Append(delimiter);
 				}
 				// A JSON null adds only the delimiter and no text, so the empty slot still counts
 				// in a joined list.
 				if (value != null) {
-					ValueBuffer.Fg(value);
+					ValueBuffer.Append(value);
 				}
 			} catch (System.Exception ex) {
 				Error = ex;
@@ -442,24 +442,24 @@ namespace FacebookConnector {
 							ElementLengthStack.Add(ElementPathBuffer.D());
 							ArrayLengthStack.Add(ArrayPathBuffer.D());
 							if (IsNestedArrayItem(depth)) {
-								CurrentPathBuffer.Fg("/");
-								ElementPathBuffer.Fg("/");
-								ArrayPathBuffer.Fg("/");
+								CurrentPathBuffer.Append("/");
+								ElementPathBuffer.Append("/");
+								ArrayPathBuffer.Append("/");
 							}
-							CurrentPathBuffer.Fg("[").Fg((object)index).Fg("]");
-							ElementPathBuffer.Fg("[i]");
-							ArrayPathBuffer.Fg("[i]");
+							CurrentPathBuffer.Append("[").Append((object)index).Append("]");
+							ElementPathBuffer.Append("[i]");
+							ArrayPathBuffer.Append("[i]");
 						} else if (IsNestedArrayItem(depth)) {
 							PathLengthStack.Add(CurrentPathBuffer.D());
-							CurrentPathBuffer.Fg("/").Fg("[").Fg((object)index).Fg("]");
+							CurrentPathBuffer.Append("/").Append("[").Append((object)index).Append("]");
 							ElementLengthStack.Add(ElementPathBuffer.D());
-							ElementPathBuffer.Fg("/[i]");
+							ElementPathBuffer.Append("/[i]");
 							ArrayLengthStack.Add(ArrayPathBuffer.D());
-							ArrayPathBuffer.Fg("/[i]");
+							ArrayPathBuffer.Append("/[i]");
 						} else if (index >= minIndex && !CurrentPathBuffer.ToString().Equals(ArrayRootPath)) {
 							PathLengthStack.Add(CurrentPathBuffer.D());
 							if (!CurrentPathBuffer.ToString().Equals(ObjectRootPath)) {
-								CurrentPathBuffer.Fg("[").Fg((object)index).Fg("]");
+								CurrentPathBuffer.Append("[").Append((object)index).Append("]");
 							}
 							ElementLengthStack.Add(ElementPathBuffer.D());
 							ArrayLengthStack.Add(ArrayPathBuffer.D());
@@ -480,11 +480,11 @@ namespace FacebookConnector {
 					if (!token.Equals("{") && !token.Equals("[")) {
 						wildcard = CurrentPathBuffer.ToString() + "/*";
 						PathLengthStack.Add(CurrentPathBuffer.D());
-						CurrentPathBuffer.Fg("/").Fg(token);
+						CurrentPathBuffer.Append("/").Append(token);
 						ElementLengthStack.Add(ElementPathBuffer.D());
-						ElementPathBuffer.Fg("/").Fg(token);
+						ElementPathBuffer.Append("/").Append(token);
 						ArrayLengthStack.Add(ArrayPathBuffer.D());
-						ArrayPathBuffer.Fg("/").Fg(token);
+						ArrayPathBuffer.Append("/").Append(token);
 					} else {
 						if (token.Equals("[")) {
 							if (maxItems >= 0) {
@@ -515,7 +515,7 @@ namespace FacebookConnector {
 						ArrayLengthStack.Clear();
 						ArrayLengthStack.D((ICollection)PathLengthStack);
 						ArrayLengthStack.Add(CurrentPathBuffer.D());
-						ArrayPathBuffer.Fg(wildcard);
+						ArrayPathBuffer.Append(wildcard);
 						ArrayRootPath = ElementPathBuffer.ToString();
 						IsInsideArray = true;
 						rootToken = token;
@@ -526,7 +526,7 @@ namespace FacebookConnector {
 						relativeDepth = 0;
 						ArrayRootPath = ElementPathBuffer.ToString();
 						CurrentPathBuffer.X(0);
-						CurrentPathBuffer.Fg(ElementPathBuffer);
+						CurrentPathBuffer.Append(ElementPathBuffer);
 						PathLengthStack.Clear();
 						PathLengthStack.D((ICollection)ElementLengthStack);
 					}
@@ -670,19 +670,19 @@ namespace FacebookConnector {
 					string column = (string)KeyedPathMap.t(ElementPathBuffer.ToString());
 					if (HasArrayRoot) {
 						if (PendingArrayBuffers.ContainsKey(column)) {
-							PendingArrayBuffers.t(column).Fg(delimiter).Fg(ValueBuffer.ToString());
+							PendingArrayBuffers.t(column).Append(delimiter).Append(ValueBuffer.ToString());
 						} else {
 							PendingArrayBuffers.o(column, new StringAppender(ValueBuffer.ToString()));
 						}
 					} else if (IsInsideArray) {
 						if (PendingElementBuffers.ContainsKey(column)) {
-							PendingElementBuffers.t(column).Fg(delimiter).Fg(ValueBuffer.ToString());
+							PendingElementBuffers.t(column).Append(delimiter).Append(ValueBuffer.ToString());
 						} else {
 							PendingElementBuffers.o(column, new StringAppender(ValueBuffer.ToString()));
 						}
 					} else {
 						if (PendingValueBuffers.ContainsKey(column)) {
-							PendingValueBuffers.t(column).Fg(delimiter).Fg(ValueBuffer.ToString());
+							PendingValueBuffers.t(column).Append(delimiter).Append(ValueBuffer.ToString());
 						} else {
 							PendingValueBuffers.o(column, new StringAppender(ValueBuffer.ToString()));
 						}
@@ -743,7 +743,7 @@ namespace FacebookConnector {
 								if (HasArrayRoot) {
 									if (!(inArray && pushMode == ModeDelimited)) {
 										if (PendingArrayBuffers.ContainsKey(column)) {
-											PendingArrayBuffers.t(column).Fg(delimiter).Fg(ValueBuffer.ToString());
+											PendingArrayBuffers.t(column).Append(delimiter).Append(ValueBuffer.ToString());
 										} else {
 											PendingArrayBuffers.o(column, new StringAppender(ValueBuffer.ToString()));
 										}
@@ -751,7 +751,7 @@ namespace FacebookConnector {
 								} else if (IsInsideArray) {
 									if (!(inArray && pushMode == ModeDelimited)) {
 										if (PendingElementBuffers.ContainsKey(column)) {
-											PendingElementBuffers.t(column).Fg(delimiter).Fg(ValueBuffer.ToString());
+											PendingElementBuffers.t(column).Append(delimiter).Append(ValueBuffer.ToString());
 										} else {
 											PendingElementBuffers.o(column, new StringAppender(ValueBuffer.ToString()));
 										}
@@ -759,7 +759,7 @@ namespace FacebookConnector {
 								} else {
 									if (!(inArray && pushMode == ModeDelimited)) {
 										if (PendingValueBuffers.ContainsKey(column)) {
-											PendingValueBuffers.t(column).Fg(delimiter).Fg(ValueBuffer.ToString());
+											PendingValueBuffers.t(column).Append(delimiter).Append(ValueBuffer.ToString());
 										} else {
 											PendingValueBuffers.o(column, new StringAppender(ValueBuffer.ToString()));
 										}
@@ -782,7 +782,7 @@ namespace FacebookConnector {
 								int parentIndex = Tracker.N().V(depth - 1);
 								if (parentIndex > 0) {
 									IndexBuffer.X(0);
-									IndexBuffer.Fg(separator).Fg((object)parentIndex);
+									IndexBuffer.Append(separator).Append((object)parentIndex);
 									column = StringOps.Substring(column, 0, column.Length - IndexBuffer.D());
 								}
 							}
@@ -1014,20 +1014,20 @@ namespace FacebookConnector {
 						// An array adds a "Row" level except when it is the innermost level
 						// directly under an object key.
 						if (!(i == depth && !Tracker.G().V(i - 1).Equals("["))) {
-							DeferredPathBuffer.Fg("/Row");
+							DeferredPathBuffer.Append("/Row");
 						}
 					} else {
-						DeferredPathBuffer.Fg("/");
+						DeferredPathBuffer.Append("/");
 						// An empty key name is stored as "~empty~", so the path segment is never
 						// blank.
 						if (StringHelper.Df(Tracker.G().V(i))) {
-							DeferredPathBuffer.Fg("~empty~");
+							DeferredPathBuffer.Append("~empty~");
 						} else {
-							DeferredPathBuffer.Fg(Tracker.G().V(i));
+							DeferredPathBuffer.Append(Tracker.G().V(i));
 						}
 					}
 					if (Tracker.N().V(i) > 0) {
-						DeferredPathBuffer.Fg("[").Fg((object)Tracker.N().V(i)).Fg("]");
+						DeferredPathBuffer.Append("[").Append((object)Tracker.N().V(i)).Append("]");
 					}
 				}
 				if (outputFormat.Equals(XmlMode)) {
@@ -1036,7 +1036,7 @@ namespace FacebookConnector {
 					if (inArray) {
 						// Array values need an index, so "[0]" is added when the path has none.
 						if (!DeferredPathBuffer.ToString().EndsWith("]")) {
-							DeferredPathBuffer.Fg("[0]");
+							DeferredPathBuffer.Append("[0]");
 						}
 						jsonBuffer.k(DeferredPathBuffer.ToString(), ValueBuffer.ToString());
 					} else if (previousToken.Equals("]") && previousContainer.Equals(token)) {

@@ -9,9 +9,9 @@ namespace FacebookConnector
         }
         protected internal override void WriteServiceHeader(string serviceName, string serviceUrl)
         {
-            Output.Fg("{\r\n");
-            Output.Fg("");
-            Output.Fg("\"EntitySets\" : [\r\n");
+            Output.Append("{\r\n");
+            Output.Append("");
+            Output.Append("\"EntitySets\" : [\r\n");
         }
         protected internal override void WriteCollection(string name)
         {
@@ -21,17 +21,17 @@ namespace FacebookConnector
                 skip = this.count <= 0;
                 if (!skip)
                 {
-                    Output.Fg(", ");
+                    Output.Append(", ");
                 }
-                Output.Fg("\"").Fg(JsonHelper.EscapeJson(name)).Fg("\"");
+                Output.Append("\"").Append(JsonHelper.EscapeJson(name)).Append("\"");
                 this.count++;
             }
         }
         protected internal override void WriteServiceFooter()
         {
-            Output.Fg("\r\n]");
-            Output.Fg("\r\n}");
-            Output.Fg("\r\n}");
+            Output.Append("\r\n]");
+            Output.Append("\r\n}");
+            Output.Append("\r\n}");
         }
         protected internal override string GetContentType()
         {

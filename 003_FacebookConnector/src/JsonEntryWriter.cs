@@ -35,17 +35,17 @@ namespace FacebookConnector
       string c = JsonHelper.EscapeJson (error.GetCode ());
       string e = JsonHelper.EscapeJson (error.k ());
 
-      Output.Fg("{\r\n");
-      Output.Fg("\"error\": {\r\n");
+      Output.Append("{\r\n");
+      Output.Append("\"error\": {\r\n");
       WriteProperty("code", EntryWriterBase.EdmString, c);
       WriteSeparator();
-      Output.Fg("\"message\": {\r\n");
+      Output.Append("\"message\": {\r\n");
       WriteProperty("lang", EntryWriterBase.EdmString, "en-US");
       WriteSeparator();
       WriteProperty("value", EntryWriterBase.EdmString, e);
-      Output.Fg("\r\n}");
-      Output.Fg("\r\n}");
-      Output.Fg("\r\n}");
+      Output.Append("\r\n}");
+      Output.Append("\r\n}");
+      Output.Append("\r\n}");
     }
 
     protected internal override void WriteFeedHeader(ExecutionContext context, ResultRow row)
@@ -54,22 +54,22 @@ namespace FacebookConnector
 
       if (callback != null)
       {
-        Output.Fg(callback).Fg("(");
+        Output.Append(callback).Append("(");
       }
 
       if (!version.Equals("1.0"))
       {
-        Output.Fg("{\r\n");
-        Output.Fg("");
-        Output.Fg("\"results\": ");
+        Output.Append("{\r\n");
+        Output.Append("");
+        Output.Append("\"results\": ");
       }
       else
       {
-        Output.Fg("{\r\n");
-        Output.Fg("");
+        Output.Append("{\r\n");
+        Output.Append("");
       }
 
-      Output.Fg("[");
+      Output.Append("[");
     }
 
     protected internal override void AppendEntry(ExecutionContext context, ResultRow row)
@@ -81,9 +81,9 @@ namespace FacebookConnector
       SetLocationHeader (context, KeyBuffer.ToString ());
 
       if (entryCount > 0)
-        Output.Fg(", ");
+        Output.Append(", ");
 
-      Output.Fg("\r\n{");
+      Output.Append("\r\n{");
       WriteMetadata(entityUri, entityType);
 
       KeyEnumerator iter = this.PropertyMap.C();
@@ -107,7 +107,7 @@ namespace FacebookConnector
         }
       }
 
-      Output.Fg("\r\n}");
+      Output.Append("\r\n}");
       EntriesWritten++;
 
       if (EntriesWritten > 150)
@@ -121,11 +121,11 @@ namespace FacebookConnector
 
     protected internal override void WriteFooter(ExecutionContext context)
     {
-      Output.Fg("\r\n]");
+      Output.Append("\r\n]");
 
       if (version.Equals("1.0"))
       {
-        Output.Fg("}");
+        Output.Append("}");
       }
       else
       {
@@ -133,29 +133,29 @@ namespace FacebookConnector
 
         if (nextUrl != null)
         {
-          Output.Fg(", \"__next\": \"" + nextUrl + "\"\r\n");
+          Output.Append(", \"__next\": \"" + nextUrl + "\"\r\n");
         }
 
         string totalCount = RequestParams.BS ("odata:count", true);
 
         if (!PathUtil.IsNullOrEmpty (totalCount))
         {
-          Output.Fg(", \"__count\": \"" + totalCount + "\"\r\n");
+          Output.Append(", \"__count\": \"" + totalCount + "\"\r\n");
         }
         else
         {
-          Output.Fg("\r\n");
+          Output.Append("\r\n");
         }
 
-        Output.Fg("}\r\n");
-        Output.Fg("}");
+        Output.Append("}\r\n");
+        Output.Append("}");
       }
 
       string cb = GetCallback ();
 
       if (cb != null)
       {
-        Output.Fg(");");
+        Output.Append(");");
       }
 
       FlushResponse(context);
@@ -163,10 +163,10 @@ namespace FacebookConnector
 
     private void WriteMetadata (string uri, string type)
     {
-      Output.Fg("\r\n\"").Fg (MetadataKey).Fg("\": {\r\n");
+      Output.Append("\r\n\"").Append (MetadataKey).Append("\": {\r\n");
 
       if (uri != null)
-        Output.Fg ("\"").Fg (UriKey).Fg("\": \"").Fg(uri).Fg (KeyBuffer.ToString ()).Fg("\"");
+        Output.Append ("\"").Append (UriKey).Append("\": \"").Append(uri).Append (KeyBuffer.ToString ()).Append("\"");
 
       if (type != null)
       {
@@ -175,15 +175,15 @@ namespace FacebookConnector
           WriteSeparator();
         }
 
-        Output.Fg("\"").Fg (TypeKey).Fg("\": \"").Fg(type).Fg ("\"\r\n");
+        Output.Append("\"").Append (TypeKey).Append("\": \"").Append(type).Append ("\"\r\n");
       }
 
-      Output.Fg("}");
+      Output.Append("}");
     }
 
     private void WriteSeparator()
     {
-      Output.Fg(", ");
+      Output.Append(", ");
     }
 
     private string GetCallback()
@@ -206,20 +206,20 @@ namespace FacebookConnector
     {
       if (name != null && edmType != null)
       {
-        Output.Fg("\"").Fg(name).Fg("\": ");
+        Output.Append("\"").Append(name).Append("\": ");
 
         if (value == null)
-          Output.Fg("null");
+          Output.Append("null");
         else if (edmType.Equals(EntryWriterBase.EdmString) || edmType.Equals(EntryWriterBase.EdmDouble))
-          Output.Fg("\"").Fg(JsonHelper.EscapeJson(value)).Fg("\" ");
+          Output.Append("\"").Append(JsonHelper.EscapeJson(value)).Append("\" ");
         else if (edmType.Equals(EntryWriterBase.EdmDateTime))
-          Output.Fg("\"").Fg(JsonHelper.ToJsonDate(value)).Fg("\"");
+          Output.Append("\"").Append(JsonHelper.ToJsonDate(value)).Append("\"");
         else if (edmType.Equals(EntryWriterBase.EdmInt32))
-          Output.Fg(value);
+          Output.Append(value);
         else if (edmType.Equals(EntryWriterBase.EdmBoolean))
-          Output.Fg (JsonHelper.ToBooleanText (value));
+          Output.Append (JsonHelper.ToBooleanText (value));
         else if (edmType.Equals(EntryWriterBase.EdmDecimal))
-          Output.Fg(JsonHelper.EscapeJson(value));
+          Output.Append(JsonHelper.EscapeJson(value));
       }
     }
 

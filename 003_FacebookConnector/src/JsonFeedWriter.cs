@@ -27,7 +27,7 @@ namespace FacebookConnector
       string ecode = JsonHelper.EscapeJson(error.GetCode());
       string emsg = JsonHelper.EscapeJson(error.k());
 
-      buffer.Fg("{ \"error\": { \"code\":\"" + ecode + "\", \"message\":{ \"lang\":\"en-US\", \"value\":\"" + emsg + "\" } } }");
+      buffer.Append("{ \"error\": { \"code\":\"" + ecode + "\", \"message\":{ \"lang\":\"en-US\", \"value\":\"" + emsg + "\" } } }");
 
       FlushResponse (context, 400);
     }
@@ -35,7 +35,7 @@ namespace FacebookConnector
     public void CloseFeed(ExecutionContext context)
     {
       if (started)
-        buffer.Fg("\r\n" + Indent2 + "]\r\n" + Indent + "}\r\n}");
+        buffer.Append("\r\n" + Indent2 + "]\r\n" + Indent + "}\r\n}");
 
       if (metadata.apo.y() <= 0)
         FlushResponse (context, 204);
@@ -73,9 +73,9 @@ namespace FacebookConnector
     { 
         if (!started)
         {
-            buffer.Fg("{\r\n");
-            buffer.Fg(Indent + "\"d\" : {\r\n");
-            buffer.Fg(Indent2 + "\"results\": [\r\n");
+            buffer.Append("{\r\n");
+            buffer.Append(Indent + "\"d\" : {\r\n");
+            buffer.Append(Indent2 + "\"results\": [\r\n");
 
             started = true;
         }
@@ -83,10 +83,10 @@ namespace FacebookConnector
       string ctype = "\"Internal" + container + "Schema." + title + "Output\"";
 
       if (entryCount > 0)
-        buffer.Fg(",\r\n");
+        buffer.Append(",\r\n");
 
-      buffer.Fg(Indent3 + "{ ");
-      buffer.Fg("\"__metadata\":{ \"type\":" + ctype + " }");
+      buffer.Append(Indent3 + "{ ");
+      buffer.Append("\"__metadata\":{ \"type\":" + ctype + " }");
 
       for (int i = 0; i < metadata.apo.y(); i++)
       {
@@ -94,15 +94,15 @@ namespace FacebookConnector
 
         string name = prop.j;
         string nval = row.GetValue(name);
-        buffer.Fg(", \"" + name + "\":");
+        buffer.Append(", \"" + name + "\":");
 
         if (nval != null)
-          buffer.Fg("\"" + JsonHelper.EscapeJson(nval) + "\"");
+          buffer.Append("\"" + JsonHelper.EscapeJson(nval) + "\"");
         else
-          buffer.Fg("null");
+          buffer.Append("null");
       }
 
-      buffer.Fg(" }");
+      buffer.Append(" }");
 
       entryCount++;
       pendingRows++;

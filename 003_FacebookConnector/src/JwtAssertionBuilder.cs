@@ -80,7 +80,7 @@ namespace FacebookConnector {
         }
 
         private void OpenObject(StringAppender builder) {
-            builder.Fg("{");
+            builder.Append("{");
         }
         
         private void AppendField(StringAppender builder, string name, object value) {
@@ -89,19 +89,19 @@ namespace FacebookConnector {
                 return;
             }
             
-            builder.Fg("\"" + name + "\":");
+            builder.Append("\"" + name + "\":");
 
             if (value is string) {
-                builder.Fg("\"");
+                builder.Append("\"");
             }
             
-            builder.Fg(StringHelper.DX(value.ToString(), false));
+            builder.Append(StringHelper.DX(value.ToString(), false));
 
             if (value is string) {
-                builder.Fg("\"");
+                builder.Append("\"");
             }
 
-            builder.Fg(",");
+            builder.Append(",");
         }
         
         private string CloseObject(StringAppender builder) {
@@ -110,7 +110,7 @@ namespace FacebookConnector {
             }
             
             if (!StringOps.CharAt(builder, builder.D() - 1).Equals("}")) {
-                builder.Fg("}");
+                builder.Append("}");
             }
 
             string json = builder.ToString();

@@ -76,12 +76,12 @@ namespace FacebookConnector {
                 string key = (string)keys.Fm();
 
                 if (builder.D() > 0) {
-                    builder.Fg("&");
+                    builder.Append("&");
                 }
 
-                builder.Fg(key);
-                builder.Fg("=");
-                builder.Fg(StringHelper.Dc((string)parameters.t(key)));
+                builder.Append(key);
+                builder.Append("=");
+                builder.Append(StringHelper.Dc((string)parameters.t(key)));
             }
 
             string query = builder.ToString();

@@ -46,8 +46,8 @@ namespace FacebookConnector
         started = true;
       }
 
-      Output.Fg("<mirorel:ecode>" + PathUtil.EscapeXml(error.GetCode()) + "</mirorel:ecode>");
-      Output.Fg("<mirorel:emessage>" + PathUtil.EscapeXml(message) + "</mirorel:emessage>");
+      Output.Append("<mirorel:ecode>" + PathUtil.EscapeXml(error.GetCode()) + "</mirorel:ecode>");
+      Output.Append("<mirorel:emessage>" + PathUtil.EscapeXml(message) + "</mirorel:emessage>");
 
       FlushResponse (context);
     }
@@ -104,38 +104,38 @@ namespace FacebookConnector
 
     protected internal virtual void WriteServiceHeader(string title, string baseUrl)
     {
-      Output.Fg("<?xml version=\"1.0\" encoding=\"utf-8\" standalone=\"yes\"?>\r\n");
-      Output.Fg("<service xml:base=\"");
+      Output.Append("<?xml version=\"1.0\" encoding=\"utf-8\" standalone=\"yes\"?>\r\n");
+      Output.Append("<service xml:base=\"");
 
       if (title == null)
         title = "Default";
 
-      Output.Fg(baseUrl);
-      Output.Fg("\" ");
-      Output.Fg("xmlns:atom=\"http://www.w3.org/2005/Atom\" ");
-      Output.Fg("xmlns:app=\"http://www.w3.org/2007/app\" ");
-      Output.Fg("xmlns=\"http://www.w3.org/2007/app\">\r\n");
+      Output.Append(baseUrl);
+      Output.Append("\" ");
+      Output.Append("xmlns:atom=\"http://www.w3.org/2005/Atom\" ");
+      Output.Append("xmlns:app=\"http://www.w3.org/2007/app\" ");
+      Output.Append("xmlns=\"http://www.w3.org/2007/app\">\r\n");
 
-      Output.Fg(Indent + "<workspace>\r\n");
-      Output.Fg(Indent2 + "<atom:title>" + title + "</atom:title>\r\n");
+      Output.Append(Indent + "<workspace>\r\n");
+      Output.Append(Indent2 + "<atom:title>" + title + "</atom:title>\r\n");
     }
 
     protected internal virtual void WriteCollection (string name)
     { 
-      Output.Fg(Indent2 + "<collection href=\"");
-      Output.Fg(PathUtil.EscapeXml(name));
-      Output.Fg("\">\r\n");
+      Output.Append(Indent2 + "<collection href=\"");
+      Output.Append(PathUtil.EscapeXml(name));
+      Output.Append("\">\r\n");
 
-      Output.Fg(Indent3 + "<atom:title>");
-      Output.Fg(PathUtil.EscapeXml(name));
-      Output.Fg("</atom:title>\r\n");
+      Output.Append(Indent3 + "<atom:title>");
+      Output.Append(PathUtil.EscapeXml(name));
+      Output.Append("</atom:title>\r\n");
 
-      Output.Fg(Indent2 + "</collection>\r\n");
+      Output.Append(Indent2 + "</collection>\r\n");
     }
 
     protected internal virtual void WriteServiceFooter()
     { 
-      Output.Fg(Indent + "</workspace>\r\n</service>\r\n");
+      Output.Append(Indent + "</workspace>\r\n</service>\r\n");
     }
 
     protected internal virtual string GetContentType()

@@ -192,7 +192,7 @@ namespace FacebookConnector
 		}
 	}
 
-	/// <summary>A text builder: Fg appends, X sets the length.</summary>
+	/// <summary>A text builder: Append appends, X sets the length.</summary>
 	internal sealed class StringAppender
 	{
 		private readonly StringBuilder text;
@@ -212,14 +212,14 @@ namespace FacebookConnector
 			text = new StringBuilder(value);
 		}
 
-		public StringAppender Fg(string value)
+		public StringAppender Append(string value)
 		{
 			text.Append(value);
 			return this;
 		}
 
 		/// <summary>Appends a value's text (a number, a character, another builder).</summary>
-		public StringAppender Fg(object value)
+		public StringAppender Append(object value)
 		{
 			text.Append(Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
 			return this;
