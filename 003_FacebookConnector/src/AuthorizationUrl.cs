@@ -10,14 +10,14 @@ namespace FacebookConnector
 
         public string GetDescription() {
             TextBuilder builder = new TextBuilder();
-            builder.Be("<mirorel:info\x20desc=\'Generate\x20user\x20authorization\x20url.\'>");
-            builder.Be("<input\x20name=\'Scope\'\x20\x20\x20\x20desc=\'The\x20specific\x20permissions\x20request\x20from\x20the\x20user.\'/>");
-            builder.Be("<input\x20name=\'Auth_Type\'\x20\x20desc=\'An\x20optional\x20parameter\x20to\x20pass\x20Facebook.\x20Set\x20the\x20value\x20to\x20rerequest\x20to\x20request\x20the\x20same\x20permissions\x20again\x20if\x20the\x20user\x20declined\x20some\x20of\x20them.\'/>");
-            builder.Be("<input\x20name=\'client_id\'\x20\x20\x20required=\'true\'\x20desc=\'The\x20client\x20id.\'/>");
-            builder.Be("<input\x20name=\'callback_url\'\x20desc=\'The\x20callback\x20URL.\'/>");
-            builder.Be("<input\x20name=\'grant_type\'\x20\x20\x20values=\'Code,Implicit\'\x20default=\'Code\'\x20desc=\'Authorization\x20grant\x20type.\x20Only\x20available\x20for\x20OAUTH\x20v2.0.\'/>");
-            builder.Be("<output\x20name=\'url\'\x20desc=\'The\x20URL\x20used\x20to\x20be\x20user\x20authorization.\'/>");
-            builder.Be("</mirorel:info>");
+            builder.Append("<mirorel:info\x20desc=\'Generate\x20user\x20authorization\x20url.\'>");
+            builder.Append("<input\x20name=\'Scope\'\x20\x20\x20\x20desc=\'The\x20specific\x20permissions\x20request\x20from\x20the\x20user.\'/>");
+            builder.Append("<input\x20name=\'Auth_Type\'\x20\x20desc=\'An\x20optional\x20parameter\x20to\x20pass\x20Facebook.\x20Set\x20the\x20value\x20to\x20rerequest\x20to\x20request\x20the\x20same\x20permissions\x20again\x20if\x20the\x20user\x20declined\x20some\x20of\x20them.\'/>");
+            builder.Append("<input\x20name=\'client_id\'\x20\x20\x20required=\'true\'\x20desc=\'The\x20client\x20id.\'/>");
+            builder.Append("<input\x20name=\'callback_url\'\x20desc=\'The\x20callback\x20URL.\'/>");
+            builder.Append("<input\x20name=\'grant_type\'\x20\x20\x20values=\'Code,Implicit\'\x20default=\'Code\'\x20desc=\'Authorization\x20grant\x20type.\x20Only\x20available\x20for\x20OAUTH\x20v2.0.\'/>");
+            builder.Append("<output\x20name=\'url\'\x20desc=\'The\x20URL\x20used\x20to\x20be\x20user\x20authorization.\'/>");
+            builder.Append("</mirorel:info>");
             string description = builder.ToString();
             return description;
         }

@@ -12,16 +12,16 @@ namespace FacebookConnector
 
     public string GetDescription() {
         TextBuilder builder = new TextBuilder();
-        builder.Be("<mirorel:info                     desc='Performs a Facebook delete.'>");
+        builder.Append("<mirorel:info                     desc='Performs a Facebook delete.'>");
 
         //Inputs
-        builder.Be("<input name='Id'      desc='The ID of the entity to delete from Facebook.' />");
+        builder.Append("<input name='Id'      desc='The ID of the entity to delete from Facebook.' />");
 
         //Outputs
-        builder.Be("<output name='id'             desc='Id of the returned entity.' />");
-        builder.Be("<output name='*'              desc='Entities may be returned with many values.' />");
+        builder.Append("<output name='id'             desc='Id of the returned entity.' />");
+        builder.Append("<output name='*'              desc='Entities may be returned with many values.' />");
 
-        builder.Be("</mirorel:info>");
+        builder.Append("</mirorel:info>");
 
         string str = builder.ToString();
         return str;

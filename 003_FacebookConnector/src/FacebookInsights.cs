@@ -99,7 +99,7 @@ namespace FacebookConnector
                 {
                     while (enumerator.MoveNext())
                     {
-                        names.Be((names.W() > 0 ? "," : "") + enumerator.Current.ToLower());
+                        names.Append((names.W() > 0 ? "," : "") + enumerator.Current.ToLower());
                     }
                 }
                 finally

@@ -129,7 +129,7 @@ namespace FacebookConnector
 
 				}
 
-				FormBody.Be(LS + "=" + Strings.vR(source));
+				FormBody.Append(LS + "=" + Strings.vR(source));
 
 			}
 
@@ -469,7 +469,7 @@ namespace FacebookConnector
 
 			{
 
-				FormBody.Be("&" + fieldname + "=" + Strings.vR(value));
+				FormBody.Append("&" + fieldname + "=" + Strings.vR(value));
 
 			}
 

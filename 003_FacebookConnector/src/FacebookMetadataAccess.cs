@@ -1708,9 +1708,9 @@ namespace FacebookConnector {
 			if (FacebookMetadataAccess.GetSupportedOperators() != null) {
 				foreach (var supportedOperator in FacebookMetadataAccess.GetSupportedOperators()) {
 					if (operators.W() > 0) {
-						operators.Be(", ");
+						operators.Append(", ");
 					}
-					operators.Be(supportedOperator);
+					operators.Append(supportedOperator);
 				}
 			}
 			result.Add(FacebookMetadataAccess.CreateSqlInfoRow("SUPPORTED_OPERATORS", operators.ToString()));
@@ -1790,9 +1790,9 @@ namespace FacebookConnector {
 							String[] optionValues = (String[])optionValue;
 							for (int j = 0; j < optionValues.Length; j++) {
 								if (j != 0) {
-									valueBuilder.Be(",");
+									valueBuilder.Append(",");
 								}
-								valueBuilder.Be(optionValues[j]);
+								valueBuilder.Append(optionValues[j]);
 							}
 							rows.Add(FacebookMetadataAccess.CreateOptionRow(Enum.GetName(typeof(DbOptions), option), valueBuilder.ToString()));
 						}
@@ -1835,9 +1835,9 @@ namespace FacebookConnector {
 			foreach (string function in array) {
 				string trimmed = function.Trim();
 				if (builder.W() > 0) {
-					builder.Be(",");
+					builder.Append(",");
 				}
-				builder.Be(trimmed.ToUpper());
+				builder.Append(trimmed.ToUpper());
 			}
 			return builder.ToString();
 		}
@@ -1850,9 +1850,9 @@ namespace FacebookConnector {
 			foreach (string function in array) {
 				string trimmed = function.Trim();
 				if (builder.W() > 0) {
-					builder.Be(",");
+					builder.Append(",");
 				}
-				builder.Be(trimmed.ToUpper());
+				builder.Append(trimmed.ToUpper());
 			}
 			return builder.ToString();
 		}
@@ -1865,9 +1865,9 @@ namespace FacebookConnector {
 			foreach (string function in array) {
 				string trimmed = function.Trim();
 				if (builder.W() > 0) {
-					builder.Be(",");
+					builder.Append(",");
 				}
-				builder.Be(trimmed.ToUpper());
+				builder.Append(trimmed.ToUpper());
 			}
 			return builder.ToString();
 		}

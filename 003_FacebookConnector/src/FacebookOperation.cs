@@ -4,12 +4,12 @@ namespace FacebookConnector {
 	internal class FacebookOperation : ReportRequestBase, IRequestHandler, IResponseSink {
 		public string GetDescription() {
 			TextBuilder sb = new TextBuilder();
-			sb.Be("<mirorel:info                     desc='Performs a FacebookOps operation.'>");
-			sb.Be("<input name='operationname'   desc='The name of the FacebookOps operation being performed.' required='true' />");
-			sb.Be("<input name='*'               desc='Inputs may vary for various operations.' />");
-			sb.Be("<output name='id'             desc='Id of the returned entity.' />");
-			sb.Be("<output name='*'              desc='Entities may be returned with many values.' />");
-			sb.Be("</mirorel:info>");
+			sb.Append("<mirorel:info                     desc='Performs a FacebookOps operation.'>");
+			sb.Append("<input name='operationname'   desc='The name of the FacebookOps operation being performed.' required='true' />");
+			sb.Append("<input name='*'               desc='Inputs may vary for various operations.' />");
+			sb.Append("<output name='id'             desc='Id of the returned entity.' />");
+			sb.Append("<output name='*'              desc='Entities may be returned with many values.' />");
+			sb.Append("</mirorel:info>");
 			string info = sb.ToString();
 			return info;
 		}
@@ -710,8 +710,8 @@ namespace FacebookConnector {
 					foreach (string status in statuses)
 					{
 						if((additionalFilter.W() > 0))
-							additionalFilter.Be(",");
-						additionalFilter.Be("'" + status.ToUpper() + "'");
+							additionalFilter.Append(",");
+						additionalFilter.Append("'" + status.ToUpper() + "'");
 					}
 
 				}
@@ -724,8 +724,8 @@ namespace FacebookConnector {
 						{
 							string status = impliedEffectiveStatusses.RK (j);
 							if((additionalFilter.W() > 0))
-								additionalFilter.Be(",");
-							additionalFilter.Be("'" + status.ToUpper() + "'");
+								additionalFilter.Append(",");
+							additionalFilter.Append("'" + status.ToUpper() + "'");
 						}
 					}
 				}
@@ -1130,7 +1130,7 @@ namespace FacebookConnector {
 						}
 						else
 						{
-							sb.Be (sb.W () > 0 ? ", " : "").Be (f);
+							sb.Append (sb.W () > 0 ? ", " : "").Append (f);
 						}
 					}
 

@@ -9,20 +9,20 @@ namespace FacebookConnector
 
     public string GetDescription() {
         TextBuilder builder = new TextBuilder();
-        builder.Be("<mirorel:info                     desc='Gets the OAuthToken from Facebook.'>");
+        builder.Append("<mirorel:info                     desc='Gets the OAuthToken from Facebook.'>");
 
         //Inputs
-        builder.Be("<input name='AuthMode'        description='The authentication mode to use. Select App for getting authentication tokens via a Windows forms app. Select Web for getting authentication tokens via a Web app.' />");
-        builder.Be("<input name='AuthType'        description='An optional parameter to pass Facebook. Set the value to rerequest to request the same permissions again if the user declined some of them.' />");
-        builder.Be("<input name='Permissions'     description='A comma-separated list of permissions to request from the user. Please check the Facebook API for a list of available permissions.'/>");
-        builder.Be("<input name='CallbackUrl'     description='The URL the user will be redirected to after authorizing your application. Only needed when the AuthMode is Web. Note that this must match the Site URL and App Domain you have specified in your Facebook app settings.'/>");
-        builder.Be("<input name='Verifier'        description='The verifier returned from Facebook after the user has authorized your app to have access to their data. This value will be returned as a parameter to the callback URL in GetAuthURL.'/>");
+        builder.Append("<input name='AuthMode'        description='The authentication mode to use. Select App for getting authentication tokens via a Windows forms app. Select Web for getting authentication tokens via a Web app.' />");
+        builder.Append("<input name='AuthType'        description='An optional parameter to pass Facebook. Set the value to rerequest to request the same permissions again if the user declined some of them.' />");
+        builder.Append("<input name='Permissions'     description='A comma-separated list of permissions to request from the user. Please check the Facebook API for a list of available permissions.'/>");
+        builder.Append("<input name='CallbackUrl'     description='The URL the user will be redirected to after authorizing your application. Only needed when the AuthMode is Web. Note that this must match the Site URL and App Domain you have specified in your Facebook app settings.'/>");
+        builder.Append("<input name='Verifier'        description='The verifier returned from Facebook after the user has authorized your app to have access to their data. This value will be returned as a parameter to the callback URL in GetAuthURL.'/>");
 
         //Outputs
-        builder.Be("<output name='oauthaccesstoken'    description='The access token used for communication with Facebook.'/>");
-        builder.Be("<output name='ExpiresIn'           description='The remaining lifetime on the access token. A -1 denotes that it will not expire.'/>");
+        builder.Append("<output name='oauthaccesstoken'    description='The access token used for communication with Facebook.'/>");
+        builder.Append("<output name='ExpiresIn'           description='The remaining lifetime on the access token. A -1 denotes that it will not expire.'/>");
 
-        builder.Be("</mirorel:info>");
+        builder.Append("</mirorel:info>");
 
         string str = builder.ToString();
         return str;

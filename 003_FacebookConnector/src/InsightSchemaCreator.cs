@@ -151,16 +151,16 @@ namespace FacebookConnector
 		public string GetDescription()
 		{
 			TextBuilder b = new TextBuilder();
-			b.Be("<mirorel:info                     desc='Creates the schema for the tables specified at the Location connection string property.'>");
-			b.Be("<input name='InsightName'     desc='The name of the insight to create a table for.' />");
-			b.Be("<input name='Target'          desc='The default target for this insight.' />");
-			b.Be("<input name='Description'     desc='An optional description for the insight. This will override the description that comes from the data source.' />");
-			b.Be("<input name='FromDateTime'     desc='The from date-and-time value. This will override the Periods input and in some insights is required.' />");
-			b.Be("<input name='ToDateTime'       desc='The to date-and-time value. This will override the Periods input and in some insights is required.' />");
-			b.Be("<output name='Result' \t\t\t   desc='Success or Failure.'/>");
-			b.Be("<output name='SchemaFile' \t   desc='The generated schema file.'/>");
-			b.Be("<output name='Columns' \t\t   desc='The number of columns found.'/>");
-			b.Be("</mirorel:info>");
+			b.Append("<mirorel:info                     desc='Creates the schema for the tables specified at the Location connection string property.'>");
+			b.Append("<input name='InsightName'     desc='The name of the insight to create a table for.' />");
+			b.Append("<input name='Target'          desc='The default target for this insight.' />");
+			b.Append("<input name='Description'     desc='An optional description for the insight. This will override the description that comes from the data source.' />");
+			b.Append("<input name='FromDateTime'     desc='The from date-and-time value. This will override the Periods input and in some insights is required.' />");
+			b.Append("<input name='ToDateTime'       desc='The to date-and-time value. This will override the Periods input and in some insights is required.' />");
+			b.Append("<output name='Result' \t\t\t   desc='Success or Failure.'/>");
+			b.Append("<output name='SchemaFile' \t   desc='The generated schema file.'/>");
+			b.Append("<output name='Columns' \t\t   desc='The number of columns found.'/>");
+			b.Append("</mirorel:info>");
 			string c = b.ToString();
 			return c;
 		}
@@ -309,38 +309,38 @@ namespace FacebookConnector
 			}
 
 			TextBuilder bb = new TextBuilder();
-			bb.Be("<api:script xmlns:api=\"http://apiscript.com/ns?v1\">\r\n\r\n");
-			bb.Be("  <api:info title=\"" + insightName + "\" description=\"" + description + ".\">\r\n\r\n");
-			bb.Be("    <attr name=\"RowNumber\"     xs:type=\"int\"    readonly=\"true\" key=\"true\"      description=\"The row number of the result.\"/>\r\n");
-			bb.Be("    <attr name=\"EndTime\" xs:type=\"datetime\" readonly=\"true\" required=\"true\" description=\"The most recent date this insight data is relevant for.\"/>\r\n");
+			bb.Append("<api:script xmlns:api=\"http://apiscript.com/ns?v1\">\r\n\r\n");
+			bb.Append("  <api:info title=\"" + insightName + "\" description=\"" + description + ".\">\r\n\r\n");
+			bb.Append("    <attr name=\"RowNumber\"     xs:type=\"int\"    readonly=\"true\" key=\"true\"      description=\"The row number of the result.\"/>\r\n");
+			bb.Append("    <attr name=\"EndTime\" xs:type=\"datetime\" readonly=\"true\" required=\"true\" description=\"The most recent date this insight data is relevant for.\"/>\r\n");
 			for (int columnIndex = 0; columnIndex < columns.Count; columnIndex++)
 			{
 				InsightColumn column = columns.Get(columnIndex);
-				bb.Be("    <attr name=\"" + column.ColumnName + "\" xs:type=\"" + column.DataType + "\" readonly=\"true\" required=\"false\" description=\"" + column.Description + "\"/>\r\n");
+				bb.Append("    <attr name=\"" + column.ColumnName + "\" xs:type=\"" + column.DataType + "\" readonly=\"true\" required=\"false\" description=\"" + column.Description + "\"/>\r\n");
 			}
 
-			bb.Be("\r\n    <input name=\"Target\" description=\"The target of the insight. This must always be specified.\" default=\"" + target + "\"/>\r\n");
-			bb.Be("    <input name=\"Period\" description=\"The period for the insight. This must always be specified.\" default=\"" + periodList[0] + "\" values=\"" + periods + "\"/>\r\n");
-			bb.Be("    <input name=\"FromDateTime\" description=\"The earliest time for insight data to have been collected.\"/>\r\n");
-			bb.Be("    <input name=\"ToDateTime\" description=\"The latest time for insight data to have been collected.\"/>\r\n");
-			bb.Be("  </api:info>\r\n\r\n\r\n");
-			bb.Be("<api:script method='GET'>\r\n");
-			bb.Be("  <api:set attr=\"insightname\" value=\"" + insightName.ToLower() + "\"/>\r\n");
-			bb.Be("  <api:notexists attr=\"Target\">\r\n");
-			bb.Be("    <api:throw code=\"500\" desc=\"A target must be specified to retrieve insights!\"/>\r\n");
-			bb.Be("  </api:notexists>\r\n");
-			bb.Be("  <api:set attr=\"today\" value=\"[ nothing | def() | todate ]\"/>\r\n");
-			bb.Be("  <api:notexists attr=\"FromDateTime\">\r\n");
-			bb.Be("    <api:set attr=\"_input.FromDateTime\" value=\"[today | dateadd(Day, -30)]\"/>\r\n");
-			bb.Be("  </api:notexists>\r\n");
-			bb.Be("  <api:notexists attr=\"ToDateTime\">\r\n");
-			bb.Be("    <api:set attr=\"_input.ToDateTime\" value=\"[today]\"/>\r\n");
-			bb.Be("  </api:notexists>\r\n");
-			bb.Be("  <api:call op=\"facebookadoRetrieveInsights\">\r\n");
-			bb.Be("    <api:push/>\r\n");
-			bb.Be("  </api:call>\r\n");
-			bb.Be("\n</api:script>\r\n\r\n\r\n");
-			bb.Be("</api:script>");
+			bb.Append("\r\n    <input name=\"Target\" description=\"The target of the insight. This must always be specified.\" default=\"" + target + "\"/>\r\n");
+			bb.Append("    <input name=\"Period\" description=\"The period for the insight. This must always be specified.\" default=\"" + periodList[0] + "\" values=\"" + periods + "\"/>\r\n");
+			bb.Append("    <input name=\"FromDateTime\" description=\"The earliest time for insight data to have been collected.\"/>\r\n");
+			bb.Append("    <input name=\"ToDateTime\" description=\"The latest time for insight data to have been collected.\"/>\r\n");
+			bb.Append("  </api:info>\r\n\r\n\r\n");
+			bb.Append("<api:script method='GET'>\r\n");
+			bb.Append("  <api:set attr=\"insightname\" value=\"" + insightName.ToLower() + "\"/>\r\n");
+			bb.Append("  <api:notexists attr=\"Target\">\r\n");
+			bb.Append("    <api:throw code=\"500\" desc=\"A target must be specified to retrieve insights!\"/>\r\n");
+			bb.Append("  </api:notexists>\r\n");
+			bb.Append("  <api:set attr=\"today\" value=\"[ nothing | def() | todate ]\"/>\r\n");
+			bb.Append("  <api:notexists attr=\"FromDateTime\">\r\n");
+			bb.Append("    <api:set attr=\"_input.FromDateTime\" value=\"[today | dateadd(Day, -30)]\"/>\r\n");
+			bb.Append("  </api:notexists>\r\n");
+			bb.Append("  <api:notexists attr=\"ToDateTime\">\r\n");
+			bb.Append("    <api:set attr=\"_input.ToDateTime\" value=\"[today]\"/>\r\n");
+			bb.Append("  </api:notexists>\r\n");
+			bb.Append("  <api:call op=\"facebookadoRetrieveInsights\">\r\n");
+			bb.Append("    <api:push/>\r\n");
+			bb.Append("  </api:call>\r\n");
+			bb.Append("\n</api:script>\r\n\r\n\r\n");
+			bb.Append("</api:script>");
 			return bb.ToString();
 		}
 

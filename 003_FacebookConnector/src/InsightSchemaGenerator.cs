@@ -25,16 +25,16 @@ namespace FacebookConnector
       // The input names listed here must match the ones that GetTableSource reads from the request
       // context.
       TextBuilder tablesMetadata = new TextBuilder();
-      tablesMetadata.Be("<mirorel:info                     desc='Creates the schema for the tables specified at the Location connection string property.'>");
-      tablesMetadata.Be("<input name='InsightName'     desc='The name of the insight to create a table for.' />");
-      tablesMetadata.Be("<input name='Target'          desc='The default target for this insight.' />");
-      tablesMetadata.Be("<input name='Description'     desc='An optional description for the insight. This will override the description that comes from the data source.' />");
-      tablesMetadata.Be("<input name='FromDateTime'    desc='The from date-and-time value.' />");
-      tablesMetadata.Be("<input name='ToDateTime'      desc='The to date-and-time value.' />");
-      tablesMetadata.Be("<output name='Result' \t\t\t   desc='Success or Failure.'/>");
-      tablesMetadata.Be("<output name='SchemaFile' \t   desc='The generated schema file.'/>");
-      tablesMetadata.Be("<output name='Columns' \t\t   desc='The number of columns found.'/>");
-      tablesMetadata.Be("</mirorel:info>");
+      tablesMetadata.Append("<mirorel:info                     desc='Creates the schema for the tables specified at the Location connection string property.'>");
+      tablesMetadata.Append("<input name='InsightName'     desc='The name of the insight to create a table for.' />");
+      tablesMetadata.Append("<input name='Target'          desc='The default target for this insight.' />");
+      tablesMetadata.Append("<input name='Description'     desc='An optional description for the insight. This will override the description that comes from the data source.' />");
+      tablesMetadata.Append("<input name='FromDateTime'    desc='The from date-and-time value.' />");
+      tablesMetadata.Append("<input name='ToDateTime'      desc='The to date-and-time value.' />");
+      tablesMetadata.Append("<output name='Result' \t\t\t   desc='Success or Failure.'/>");
+      tablesMetadata.Append("<output name='SchemaFile' \t   desc='The generated schema file.'/>");
+      tablesMetadata.Append("<output name='Columns' \t\t   desc='The number of columns found.'/>");
+      tablesMetadata.Append("</mirorel:info>");
 
       return tablesMetadata.ToString();
     }
@@ -142,50 +142,50 @@ namespace FacebookConnector
       // stops generation before a file is written.
       TextBuilder script = new TextBuilder();
 
-      script.Be("<api:script xmlns:api=\"http://apiscript.example/ns?v1\">\r\n\r\n");
+      script.Append("<api:script xmlns:api=\"http://apiscript.example/ns?v1\">\r\n\r\n");
       // The title and description are inserted as given, and a period is always appended after the
       // description. A description that already ends with "." will end with "..".
-      script.Be("  <api:info title=\"" + tableName + "\" description=\"" + description + ".\">\r\n\r\n");
+      script.Append("  <api:info title=\"" + tableName + "\" description=\"" + description + ".\">\r\n\r\n");
 
-      script.Be("    <attr name=\"RowNumber\"     xs:type=\"int\"    readonly=\"true\" key=\"true\"      description=\"The row number of the result.\"/>\r\n");
-      script.Be("    <attr name=\"Value\" xs:type=\"int\" readonly=\"true\" description=\"The value valid for the given time.\"/>\r\n");
-      script.Be("    <attr name=\"Time\" xs:type=\"datetime\" readonly=\"true\" description=\"The most recent date this insight data is relevant for.\"/>\r\n");
+      script.Append("    <attr name=\"RowNumber\"     xs:type=\"int\"    readonly=\"true\" key=\"true\"      description=\"The row number of the result.\"/>\r\n");
+      script.Append("    <attr name=\"Value\" xs:type=\"int\" readonly=\"true\" description=\"The value valid for the given time.\"/>\r\n");
+      script.Append("    <attr name=\"Time\" xs:type=\"datetime\" readonly=\"true\" description=\"The most recent date this insight data is relevant for.\"/>\r\n");
 
       // The caller's Target becomes the default in the schema, so later queries without a Target
       // still send this value.
-      script.Be("\r\n    <input name=\"Target\" description=\"The target of the insight. This must always be specified.\" default=\"" + target + "\"/>\r\n");
+      script.Append("\r\n    <input name=\"Target\" description=\"The target of the insight. This must always be specified.\" default=\"" + target + "\"/>\r\n");
 
       // periodsSplitted[0] here is always the first supported period, not the one chosen by
       // SelectPeriod for this request.
-      script.Be("    <input name=\"Period\" description=\"The period for the insight. This must always be specified.\" default=\"" + periodsSplitted[0] + "\" values=\"" + periods + "\"/>\r\n");
-      script.Be("    <input name=\"FromDateTime\" description=\"The earliest time for insight data to have been collected.\"/>\r\n");
-      script.Be("    <input name=\"ToDateTime\" description=\"The latest time for insight data to have been collected.\"/>\r\n");
+      script.Append("    <input name=\"Period\" description=\"The period for the insight. This must always be specified.\" default=\"" + periodsSplitted[0] + "\" values=\"" + periods + "\"/>\r\n");
+      script.Append("    <input name=\"FromDateTime\" description=\"The earliest time for insight data to have been collected.\"/>\r\n");
+      script.Append("    <input name=\"ToDateTime\" description=\"The latest time for insight data to have been collected.\"/>\r\n");
 
-      script.Be("  </api:info>\r\n\r\n\r\n");
+      script.Append("  </api:info>\r\n\r\n\r\n");
 
-      script.Be("<api:script method='GET'>\r\n");
-      script.Be("  <api:set attr=\"insightname\" value=\"" + tableName.ToLower() + "\"/>\r\n");
-      script.Be("  <api:set attr=\"isapp\" value=\"true\"/>\r\n");
+      script.Append("<api:script method='GET'>\r\n");
+      script.Append("  <api:set attr=\"insightname\" value=\"" + tableName.ToLower() + "\"/>\r\n");
+      script.Append("  <api:set attr=\"isapp\" value=\"true\"/>\r\n");
       // The generated script refuses to run without a Target, rather than sending a request
       // without one.
-      script.Be("  <api:notexists attr=\"Target\">\r\n");
-      script.Be("    <api:throw code=\"500\" desc=\"A target must be specified to retrieve insights!\"/>\r\n");
-      script.Be("  </api:notexists>\r\n");
+      script.Append("  <api:notexists attr=\"Target\">\r\n");
+      script.Append("    <api:throw code=\"500\" desc=\"A target must be specified to retrieve insights!\"/>\r\n");
+      script.Append("  </api:notexists>\r\n");
 
-      script.Be("  <api:set attr=\"today\" value=\"[ nothing | def() | todate ]\"/>\r\n");
-      script.Be("  <api:call op=\"facebookadoRetrieveInsights\" output=\"out\">\r\n");
+      script.Append("  <api:set attr=\"today\" value=\"[ nothing | def() | todate ]\"/>\r\n");
+      script.Append("  <api:call op=\"facebookadoRetrieveInsights\" output=\"out\">\r\n");
       // Only output rows that carry a time are pushed as results; rows without out.time are
       // dropped.
-      script.Be("    <api:exists attr=\"out.time\">\r\n");
-      script.Be("      <api:set attr=\"toout.time\" value=\"[out.time | def()]\"/>\r\n");
+      script.Append("    <api:exists attr=\"out.time\">\r\n");
+      script.Append("      <api:set attr=\"toout.time\" value=\"[out.time | def()]\"/>\r\n");
 
-      script.Be("      <api:set attr=\"toout.value\" value=\"[out.value | def()]\"/>\r\n");
-      script.Be("      <api:set attr=\"toout.rownumber\" value=\"[out.rownumber | def()]\"/>\r\n");
-      script.Be("      <api:push item=\"toout\"/>\r\n");
-      script.Be("    </api:exists>\r\n");
-      script.Be("  </api:call>\r\n");
-      script.Be("\n</api:script>\r\n\r\n\r\n");
-      script.Be("</api:script>");
+      script.Append("      <api:set attr=\"toout.value\" value=\"[out.value | def()]\"/>\r\n");
+      script.Append("      <api:set attr=\"toout.rownumber\" value=\"[out.rownumber | def()]\"/>\r\n");
+      script.Append("      <api:push item=\"toout\"/>\r\n");
+      script.Append("    </api:exists>\r\n");
+      script.Append("  </api:call>\r\n");
+      script.Append("\n</api:script>\r\n\r\n\r\n");
+      script.Append("</api:script>");
 
       string text = script.ToString();
       return text;

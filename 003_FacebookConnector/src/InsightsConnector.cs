@@ -10,23 +10,23 @@ namespace FacebookConnector {
     class InsightsConnector : InsightsOperationBase, IRequestHandler {
       public string GetDescription() {
           TextBuilder builder = new TextBuilder();
-          builder.Be("<mirorel:info                    desc='Performs a generic search on a given type.'>");
-            builder.Be(OperationBase.CommonInputs);
-            builder.Be("<input name='URL'            desc='Setting a URL will cause the search to ignore all other inputs. A search will be performed exclusively with the passed URL. For example, a url returned as nextpage or prevpage could be used here.' />");
-            builder.Be("<input name='ID'             desc='The unique identifier for an entity.' />");
-            builder.Be("<input name='Period'         desc='The period of the insight - in case no id is specified.' />");
-            builder.Be("<input name='Target'         desc='The target of the insight - in case no id is specified.' />");
-            builder.Be("<input name='InsightName'    desc='The name of the insight - in case no id is specified.' />");
-            builder.Be("<input name='IsApp'          desc='A boolean indicating if the target is an app.' default='false' />");
-            builder.Be("<input name='Limit'          desc='The maximum number of results to return per page.' default='100' />");
-          builder.Be($"<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />");
-          builder.Be("<input name='proxy_server'      desc='The IP address or host name of the proxy server used for the request.' source='proxy_server' /><input name='proxy_auto'        desc='Whether or not the proxy should be detected from Windows system settings. This takes precedence over other proxy settings and is not available in Java.' source='proxy_auto' value='TRUE,FALSE' default='FALSE' /><input name='proxy_port'        desc='The port number of the proxy server.' source='proxy_port' /><input name='proxy_user'        desc='The user Id used to authenticate with the proxy server.' source='proxy_user' /><input name='proxy_password'    desc='The password used to authenticate with the proxy server.' source='proxy_password' /><input name='proxy_authscheme'  desc='The authentication scheme of the proxy server.'  values='BASIC,DIGEST,PROPRIETARY,NONE,NTLM,NEGOTIATE' def='BASIC' /><input name='proxy_authtoken'   desc='The proxy authentication token.' /><input name='proxy_ssltype'     desc='The SSL type of the proxy server.'  values='AUTO, ALWAYS, NEVER, TUNNEL' def='AUTO'/>");
-          builder.Be("<input name='firewall_server'   desc='The IP address or host name of the firewall.' source='firewall_host' /><input name='firewall_port'     desc='The port number of the firewall.' source='firewall_port' /><input name='firewall_user'     desc='The user Id used to authenticate with the firewall.' source='firewall_user' /><input name='firewall_password' desc='The password used to authenticate with the firewall.' source='firewall_password' /><input name='firewall_type'     desc='The type of the firewall.' values='NONE,TUNNEL,SOCKS4,SOCKS5' source='firewall_type' default='NONE'/>");
-          builder.Be("<input name='logfile'           desc='The file where exchanged/transferred data is logged.'/>");
-          builder.Be("<input name=internalconfig#     desc='Sets an internal configuration setting.'/>");
-          builder.Be("");
-            builder.Be("<output name='facebook:*'     desc='Output will be dependent upon the search.' />");
-          builder.Be("</mirorel:info>");
+          builder.Append("<mirorel:info                    desc='Performs a generic search on a given type.'>");
+            builder.Append(OperationBase.CommonInputs);
+            builder.Append("<input name='URL'            desc='Setting a URL will cause the search to ignore all other inputs. A search will be performed exclusively with the passed URL. For example, a url returned as nextpage or prevpage could be used here.' />");
+            builder.Append("<input name='ID'             desc='The unique identifier for an entity.' />");
+            builder.Append("<input name='Period'         desc='The period of the insight - in case no id is specified.' />");
+            builder.Append("<input name='Target'         desc='The target of the insight - in case no id is specified.' />");
+            builder.Append("<input name='InsightName'    desc='The name of the insight - in case no id is specified.' />");
+            builder.Append("<input name='IsApp'          desc='A boolean indicating if the target is an app.' default='false' />");
+            builder.Append("<input name='Limit'          desc='The maximum number of results to return per page.' default='100' />");
+          builder.Append($"<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />");
+          builder.Append("<input name='proxy_server'      desc='The IP address or host name of the proxy server used for the request.' source='proxy_server' /><input name='proxy_auto'        desc='Whether or not the proxy should be detected from Windows system settings. This takes precedence over other proxy settings and is not available in Java.' source='proxy_auto' value='TRUE,FALSE' default='FALSE' /><input name='proxy_port'        desc='The port number of the proxy server.' source='proxy_port' /><input name='proxy_user'        desc='The user Id used to authenticate with the proxy server.' source='proxy_user' /><input name='proxy_password'    desc='The password used to authenticate with the proxy server.' source='proxy_password' /><input name='proxy_authscheme'  desc='The authentication scheme of the proxy server.'  values='BASIC,DIGEST,PROPRIETARY,NONE,NTLM,NEGOTIATE' def='BASIC' /><input name='proxy_authtoken'   desc='The proxy authentication token.' /><input name='proxy_ssltype'     desc='The SSL type of the proxy server.'  values='AUTO, ALWAYS, NEVER, TUNNEL' def='AUTO'/>");
+          builder.Append("<input name='firewall_server'   desc='The IP address or host name of the firewall.' source='firewall_host' /><input name='firewall_port'     desc='The port number of the firewall.' source='firewall_port' /><input name='firewall_user'     desc='The user Id used to authenticate with the firewall.' source='firewall_user' /><input name='firewall_password' desc='The password used to authenticate with the firewall.' source='firewall_password' /><input name='firewall_type'     desc='The type of the firewall.' values='NONE,TUNNEL,SOCKS4,SOCKS5' source='firewall_type' default='NONE'/>");
+          builder.Append("<input name='logfile'           desc='The file where exchanged/transferred data is logged.'/>");
+          builder.Append("<input name=internalconfig#     desc='Sets an internal configuration setting.'/>");
+          builder.Append("");
+            builder.Append("<output name='facebook:*'     desc='Output will be dependent upon the search.' />");
+          builder.Append("</mirorel:info>");
           return builder.ToString();
       }
       protected internal string DateFormat = "";
@@ -125,10 +125,10 @@ namespace FacebookConnector {
         var enu = pNameValueCollection.y();
         while(enu.wD()){
           String key = (String)enu.wf();
-          sbStr.Be(key);
-          sbStr.Be("=");
-          sbStr.Be(pNameValueCollection.M(key));
-          sbStr.Be("&");
+          sbStr.Append(key);
+          sbStr.Append("=");
+          sbStr.Append(pNameValueCollection.M(key));
+          sbStr.Append("&");
         }
         // An empty collection would make the length -1 and Substring would throw, so callers must
         // pass at least one pair.

@@ -34,7 +34,7 @@ namespace FacebookConnector
 			{
 				if (!aggregate.G())
 				{
-					Builder.Be(e);
+					Builder.Append(e);
 				}
 			}
 			catch (Exception f)
@@ -286,7 +286,7 @@ namespace FacebookConnector
 		{
 			outputTop++;
 			outputMarks[outputTop] = Output.W();
-			Output.Be(e);
+			Output.Append(e);
 		}
 
 		private void PopOutput()

@@ -220,21 +220,21 @@ namespace FacebookConnector
 			// Saving the length before appending lets Pop restore the buffer exactly, however many
 			// parts were added.
 			markStack[markTop] = PathBuffer.W();
-			PathBuffer.Be(b);
+			PathBuffer.Append(b);
 		}
 
 		private void PushPair(string b, string e)
 		{
 			markTop++;
 			markStack[markTop] = PathBuffer.W();
-			PathBuffer.Be(b).Be(e);
+			PathBuffer.Append(b).Append(e);
 		}
 
 		private void PushBracket(string b, string e, string f)
 		{
 			markTop++;
 			markStack[markTop] = PathBuffer.W();
-			PathBuffer.Be(b).Be(e).Be(f);
+			PathBuffer.Append(b).Append(e).Append(f);
 		}
 
 		private void Pop()

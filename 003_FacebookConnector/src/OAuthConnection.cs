@@ -375,7 +375,7 @@ namespace FacebookConnector {
 								if (z != null) {
 									TextBuilder ad = new TextBuilder();
 									do {
-										ad.Be(ac);
+										ad.Append(ac);
 									}
 									while (!((ac = ab.ReadLine()) == null));
 									try {
@@ -510,7 +510,7 @@ namespace FacebookConnector {
 			while (o.wD()) {
 				string p = (string)o.wf();
 				if (!(Strings.IsNullOrEmpty(this.GetProperty(p)))) {
-					c.Be(p).Be("=").Be(this.GetProperty(p)).Be(e);
+					c.Append(p).Append("=").Append(this.GetProperty(p)).Append(e);
 				}
 			}
 			string r = c.ToString();

@@ -13,25 +13,25 @@ namespace FacebookConnector {
       /// </summary>
       public string GetDescription() {
           TextBuilder builder = new TextBuilder();
-          builder.Be("<mirorel:info desc='Get access token or get new access token by refresh token.'>");
-            builder.Be("<input name='Scope' desc='The specific permissions request from the user.'/>");
-            builder.Be("<input name='Extend_Access_Token' desc='Boolean indicating whether or not to automatically extend the access token. A client_id and client_secret must also be specified for this to work. Only available for OAUTH.' default='true'/>");
-            builder.Be("<input name='AuthMode' desc='The mode to get auth request. If you choose the App mode. It will launch your browser and auth your account. Only available for OAUTH.' values='App,Web' def='Web'/>");
-            builder.Be("<input name='Auth_Type' desc='An optional parameter to pass Facebook. Set the value to rerequest to request the same permissions again if the user declined some of them.'/>");
-            builder.Be("<input name='verifier' desc='The verifier code.'/>");
-            builder.Be("<input name='client_id' desc='The client id.'/>");
-            builder.Be("<input name='client_secret' desc='The client secret'/>");
-            builder.Be("<input name='callback_url' desc='The callback URL.'/>");
-            builder.Be("<input name='grant_type' values='Code,Password,Client,Refresh' default='Code' desc='Authorization grant type.'/>");
-            builder.Be($"<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />");
-            builder.Be("<input name='proxy_server'      desc='The IP address or host name of the proxy server used for the request.' source='proxy_server' /><input name='proxy_auto'        desc='Whether or not the proxy should be detected from Windows system settings. This takes precedence over other proxy settings and is not available in Java.' source='proxy_auto' value='TRUE,FALSE' default='FALSE' /><input name='proxy_port'        desc='The port number of the proxy server.' source='proxy_port' /><input name='proxy_user'        desc='The user Id used to authenticate with the proxy server.' source='proxy_user' /><input name='proxy_password'    desc='The password used to authenticate with the proxy server.' source='proxy_password' /><input name='proxy_authscheme'  desc='The authentication scheme of the proxy server.'  values='BASIC,DIGEST,PROPRIETARY,NONE,NTLM,NEGOTIATE' def='BASIC' /><input name='proxy_authtoken'   desc='The proxy authentication token.' /><input name='proxy_ssltype'     desc='The SSL type of the proxy server.'  values='AUTO, ALWAYS, NEVER, TUNNEL' def='AUTO'/>");
-            builder.Be("<input name='firewall_server'   desc='The IP address or host name of the firewall.' source='firewall_host' /><input name='firewall_port'     desc='The port number of the firewall.' source='firewall_port' /><input name='firewall_user'     desc='The user Id used to authenticate with the firewall.' source='firewall_user' /><input name='firewall_password' desc='The password used to authenticate with the firewall.' source='firewall_password' /><input name='firewall_type'     desc='The type of the firewall.' values='NONE,TUNNEL,SOCKS4,SOCKS5' source='firewall_type' default='NONE'/>");
-            builder.Be("<input name='logfile'           desc='The file where exchanged/transferred data is logged.'/>");
-            builder.Be("<input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>");
-            builder.Be("<input name=internalconfig#     desc='Sets an internal configuration setting.'/>");
-            builder.Be("<output name='OAuthAccessToken' desc='The access token.'/>");
-            builder.Be("<output name='ExpiresIn' desc='The remaining lifetime on the access token.'/>");
-            builder.Be("</mirorel:info>");
+          builder.Append("<mirorel:info desc='Get access token or get new access token by refresh token.'>");
+            builder.Append("<input name='Scope' desc='The specific permissions request from the user.'/>");
+            builder.Append("<input name='Extend_Access_Token' desc='Boolean indicating whether or not to automatically extend the access token. A client_id and client_secret must also be specified for this to work. Only available for OAUTH.' default='true'/>");
+            builder.Append("<input name='AuthMode' desc='The mode to get auth request. If you choose the App mode. It will launch your browser and auth your account. Only available for OAUTH.' values='App,Web' def='Web'/>");
+            builder.Append("<input name='Auth_Type' desc='An optional parameter to pass Facebook. Set the value to rerequest to request the same permissions again if the user declined some of them.'/>");
+            builder.Append("<input name='verifier' desc='The verifier code.'/>");
+            builder.Append("<input name='client_id' desc='The client id.'/>");
+            builder.Append("<input name='client_secret' desc='The client secret'/>");
+            builder.Append("<input name='callback_url' desc='The callback URL.'/>");
+            builder.Append("<input name='grant_type' values='Code,Password,Client,Refresh' default='Code' desc='Authorization grant type.'/>");
+            builder.Append($"<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />");
+            builder.Append("<input name='proxy_server'      desc='The IP address or host name of the proxy server used for the request.' source='proxy_server' /><input name='proxy_auto'        desc='Whether or not the proxy should be detected from Windows system settings. This takes precedence over other proxy settings and is not available in Java.' source='proxy_auto' value='TRUE,FALSE' default='FALSE' /><input name='proxy_port'        desc='The port number of the proxy server.' source='proxy_port' /><input name='proxy_user'        desc='The user Id used to authenticate with the proxy server.' source='proxy_user' /><input name='proxy_password'    desc='The password used to authenticate with the proxy server.' source='proxy_password' /><input name='proxy_authscheme'  desc='The authentication scheme of the proxy server.'  values='BASIC,DIGEST,PROPRIETARY,NONE,NTLM,NEGOTIATE' def='BASIC' /><input name='proxy_authtoken'   desc='The proxy authentication token.' /><input name='proxy_ssltype'     desc='The SSL type of the proxy server.'  values='AUTO, ALWAYS, NEVER, TUNNEL' def='AUTO'/>");
+            builder.Append("<input name='firewall_server'   desc='The IP address or host name of the firewall.' source='firewall_host' /><input name='firewall_port'     desc='The port number of the firewall.' source='firewall_port' /><input name='firewall_user'     desc='The user Id used to authenticate with the firewall.' source='firewall_user' /><input name='firewall_password' desc='The password used to authenticate with the firewall.' source='firewall_password' /><input name='firewall_type'     desc='The type of the firewall.' values='NONE,TUNNEL,SOCKS4,SOCKS5' source='firewall_type' default='NONE'/>");
+            builder.Append("<input name='logfile'           desc='The file where exchanged/transferred data is logged.'/>");
+            builder.Append("<input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>");
+            builder.Append("<input name=internalconfig#     desc='Sets an internal configuration setting.'/>");
+            builder.Append("<output name='OAuthAccessToken' desc='The access token.'/>");
+            builder.Append("<output name='ExpiresIn' desc='The remaining lifetime on the access token.'/>");
+            builder.Append("</mirorel:info>");
           return builder.ToString();
       }
       

@@ -271,18 +271,18 @@ namespace FacebookConnector {
     
     public string GetDescription() {
        var sb = new TextBuilder();
-        sb.Be(@"<mirorel:info                    desc='Delete a given entity from Facebook.'>");
-          sb.Be(OperationBase.CommonInputs);
-    	  sb.Be(@"<input name='ID'             desc='The id of the object you are deleting. You may only delete entities created by your app.' required='true'/>");
-    	  sb.Be(@"<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />");
-          sb.Be(@"<input name='proxy_server'      desc='The IP address or host name of the proxy server used for the request.' source='proxy_server' /><input name='proxy_auto'        desc='Whether or not the proxy should be detected from Windows system settings. This takes precedence over other proxy settings and is not available in Java.' source='proxy_auto' value='TRUE,FALSE' default='FALSE' /><input name='proxy_port'        desc='The port number of the proxy server.' source='proxy_port' /><input name='proxy_user'        desc='The user Id used to authenticate with the proxy server.' source='proxy_user' /><input name='proxy_password'    desc='The password used to authenticate with the proxy server.' source='proxy_password' /><input name='proxy_authscheme'  desc='The authentication scheme of the proxy server.'  values='BASIC,DIGEST,PROPRIETARY,NONE,NTLM,NEGOTIATE' def='BASIC' /><input name='proxy_authtoken'   desc='The proxy authentication token.' /><input name='proxy_ssltype'     desc='The SSL type of the proxy server.'  values='AUTO, ALWAYS, NEVER, TUNNEL' def='AUTO'/>");
-          sb.Be(@"<input name='firewall_server'   desc='The IP address or host name of the firewall.' source='firewall_host' /><input name='firewall_port'     desc='The port number of the firewall.' source='firewall_port' /><input name='firewall_user'     desc='The user Id used to authenticate with the firewall.' source='firewall_user' /><input name='firewall_password' desc='The password used to authenticate with the firewall.' source='firewall_password' /><input name='firewall_type'     desc='The type of the firewall.' values='NONE,TUNNEL,SOCKS4,SOCKS5' source='firewall_type' default='NONE'/>");
-          sb.Be(@"<input name='logfile'           desc='The file where exchanged/transferred data is logged.'/>");
-          sb.Be(@"<input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>");
-          sb.Be(@"<input name=internalconfig#     desc='Sets an internal configuration setting.'/>");
-          sb.Be(@"");
-    	  sb.Be(@"<output name='facebook:id'     desc='The id of the status update.' />");
-        sb.Be(@"</mirorel:info>");
+        sb.Append(@"<mirorel:info                    desc='Delete a given entity from Facebook.'>");
+          sb.Append(OperationBase.CommonInputs);
+    	  sb.Append(@"<input name='ID'             desc='The id of the object you are deleting. You may only delete entities created by your app.' required='true'/>");
+    	  sb.Append(@"<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />");
+          sb.Append(@"<input name='proxy_server'      desc='The IP address or host name of the proxy server used for the request.' source='proxy_server' /><input name='proxy_auto'        desc='Whether or not the proxy should be detected from Windows system settings. This takes precedence over other proxy settings and is not available in Java.' source='proxy_auto' value='TRUE,FALSE' default='FALSE' /><input name='proxy_port'        desc='The port number of the proxy server.' source='proxy_port' /><input name='proxy_user'        desc='The user Id used to authenticate with the proxy server.' source='proxy_user' /><input name='proxy_password'    desc='The password used to authenticate with the proxy server.' source='proxy_password' /><input name='proxy_authscheme'  desc='The authentication scheme of the proxy server.'  values='BASIC,DIGEST,PROPRIETARY,NONE,NTLM,NEGOTIATE' def='BASIC' /><input name='proxy_authtoken'   desc='The proxy authentication token.' /><input name='proxy_ssltype'     desc='The SSL type of the proxy server.'  values='AUTO, ALWAYS, NEVER, TUNNEL' def='AUTO'/>");
+          sb.Append(@"<input name='firewall_server'   desc='The IP address or host name of the firewall.' source='firewall_host' /><input name='firewall_port'     desc='The port number of the firewall.' source='firewall_port' /><input name='firewall_user'     desc='The user Id used to authenticate with the firewall.' source='firewall_user' /><input name='firewall_password' desc='The password used to authenticate with the firewall.' source='firewall_password' /><input name='firewall_type'     desc='The type of the firewall.' values='NONE,TUNNEL,SOCKS4,SOCKS5' source='firewall_type' default='NONE'/>");
+          sb.Append(@"<input name='logfile'           desc='The file where exchanged/transferred data is logged.'/>");
+          sb.Append(@"<input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>");
+          sb.Append(@"<input name=internalconfig#     desc='Sets an internal configuration setting.'/>");
+          sb.Append(@"");
+    	  sb.Append(@"<output name='facebook:id'     desc='The id of the status update.' />");
+        sb.Append(@"</mirorel:info>");
     		string ret = sb.ToString();return ret;
     }
   }
@@ -332,18 +332,18 @@ namespace FacebookConnector {
 
     public string GetDescription() {
        var sb = new TextBuilder();
-        sb.Be(@"<mirorel:info                    desc='Unlikes a given id.'>");
-          sb.Be(OperationBase.CommonInputs);
-    	  sb.Be(@"<input name='Target'             desc='The target or username of the object you are attempting to like. This may be an album, checkin, comment, photo, post, or status update.' required='true'/>");
-    	  sb.Be(@"<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />");
-          sb.Be(@"<input name='proxy_server'      desc='The IP address or host name of the proxy server used for the request.' source='proxy_server' /><input name='proxy_auto'        desc='Whether or not the proxy should be detected from Windows system settings. This takes precedence over other proxy settings and is not available in Java.' source='proxy_auto' value='TRUE,FALSE' default='FALSE' /><input name='proxy_port'        desc='The port number of the proxy server.' source='proxy_port' /><input name='proxy_user'        desc='The user Id used to authenticate with the proxy server.' source='proxy_user' /><input name='proxy_password'    desc='The password used to authenticate with the proxy server.' source='proxy_password' /><input name='proxy_authscheme'  desc='The authentication scheme of the proxy server.'  values='BASIC,DIGEST,PROPRIETARY,NONE,NTLM,NEGOTIATE' def='BASIC' /><input name='proxy_authtoken'   desc='The proxy authentication token.' /><input name='proxy_ssltype'     desc='The SSL type of the proxy server.'  values='AUTO, ALWAYS, NEVER, TUNNEL' def='AUTO'/>");
-          sb.Be(@"<input name='firewall_server'   desc='The IP address or host name of the firewall.' source='firewall_host' /><input name='firewall_port'     desc='The port number of the firewall.' source='firewall_port' /><input name='firewall_user'     desc='The user Id used to authenticate with the firewall.' source='firewall_user' /><input name='firewall_password' desc='The password used to authenticate with the firewall.' source='firewall_password' /><input name='firewall_type'     desc='The type of the firewall.' values='NONE,TUNNEL,SOCKS4,SOCKS5' source='firewall_type' default='NONE'/>");
-          sb.Be(@"<input name='logfile'           desc='The file where exchanged/transferred data is logged.'/>");
-          sb.Be(@"<input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>");
-          sb.Be(@"<input name=internalconfig#     desc='Sets an internal configuration setting.'/>");
-          sb.Be(@"");
-    	  sb.Be(@"<output name='facebook:id'     desc='The id of the object you are unliking.' />");
-        sb.Be(@"</mirorel:info>");
+        sb.Append(@"<mirorel:info                    desc='Unlikes a given id.'>");
+          sb.Append(OperationBase.CommonInputs);
+    	  sb.Append(@"<input name='Target'             desc='The target or username of the object you are attempting to like. This may be an album, checkin, comment, photo, post, or status update.' required='true'/>");
+    	  sb.Append(@"<input name='timeout'           desc='The timeout, in seconds, for the operation to complete. Zero (0) means no timeout.' default='60' />");
+          sb.Append(@"<input name='proxy_server'      desc='The IP address or host name of the proxy server used for the request.' source='proxy_server' /><input name='proxy_auto'        desc='Whether or not the proxy should be detected from Windows system settings. This takes precedence over other proxy settings and is not available in Java.' source='proxy_auto' value='TRUE,FALSE' default='FALSE' /><input name='proxy_port'        desc='The port number of the proxy server.' source='proxy_port' /><input name='proxy_user'        desc='The user Id used to authenticate with the proxy server.' source='proxy_user' /><input name='proxy_password'    desc='The password used to authenticate with the proxy server.' source='proxy_password' /><input name='proxy_authscheme'  desc='The authentication scheme of the proxy server.'  values='BASIC,DIGEST,PROPRIETARY,NONE,NTLM,NEGOTIATE' def='BASIC' /><input name='proxy_authtoken'   desc='The proxy authentication token.' /><input name='proxy_ssltype'     desc='The SSL type of the proxy server.'  values='AUTO, ALWAYS, NEVER, TUNNEL' def='AUTO'/>");
+          sb.Append(@"<input name='firewall_server'   desc='The IP address or host name of the firewall.' source='firewall_host' /><input name='firewall_port'     desc='The port number of the firewall.' source='firewall_port' /><input name='firewall_user'     desc='The user Id used to authenticate with the firewall.' source='firewall_user' /><input name='firewall_password' desc='The password used to authenticate with the firewall.' source='firewall_password' /><input name='firewall_type'     desc='The type of the firewall.' values='NONE,TUNNEL,SOCKS4,SOCKS5' source='firewall_type' default='NONE'/>");
+          sb.Append(@"<input name='logfile'           desc='The file where exchanged/transferred data is logged.'/>");
+          sb.Append(@"<input name=sslcert             desc='The SSL certificate to be accepted from the server. Any other certificate will be rejected. This can take the form of a full PEM certificate, the path to a file containing the certificate, the public key, the MD5 thumbprint, or the SHA-1 thumbprint. If not specified any valid certificate will be accepted.' def='TRUSTED'/>");
+          sb.Append(@"<input name=internalconfig#     desc='Sets an internal configuration setting.'/>");
+          sb.Append(@"");
+    	  sb.Append(@"<output name='facebook:id'     desc='The id of the object you are unliking.' />");
+        sb.Append(@"</mirorel:info>");
     		string ret = sb.ToString();return ret;
     }
   }

@@ -68,11 +68,11 @@ namespace FacebookConnector {
 
     public string GetDescription() {
        var sb = new TextBuilder();
-        sb.Be(@"<mirorel:info                     desc='Performs a FacebookOps operation.'>");
-          sb.Be(@"<input name='*'               desc='There may be many inputs specified for many different column names.' />");
-    	  sb.Be(@"<output name='id'             desc='Id of the returned entity.' />");
-    	  sb.Be(@"<output name='*'              desc='Entities may be returned with many values.' />");
-        sb.Be(@"</mirorel:info>");
+        sb.Append(@"<mirorel:info                     desc='Performs a FacebookOps operation.'>");
+          sb.Append(@"<input name='*'               desc='There may be many inputs specified for many different column names.' />");
+    	  sb.Append(@"<output name='id'             desc='Id of the returned entity.' />");
+    	  sb.Append(@"<output name='*'              desc='Entities may be returned with many values.' />");
+        sb.Append(@"</mirorel:info>");
     		string ret = sb.ToString();return ret;
     }
     

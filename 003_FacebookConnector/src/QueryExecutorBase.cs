@@ -549,9 +549,9 @@ namespace FacebookConnector
 						            for(int index = 0; index < columnNames.Length; index++) {
 							            String columnName = columnNames[index];
 							            if(keyColumns.W() > 0) {
-								            keyColumns.Be(", ");
+								            keyColumns.Append(", ");
 							            }
-							            keyColumns.Be("[").Be(columnName).Be("]");
+							            keyColumns.Append("[").Append(columnName).Append("]");
 						            }
 					            }
 				            }
@@ -728,9 +728,9 @@ namespace FacebookConnector
     						for(int index = 0; index < columnNames.Length; index++) {
     							String columnName = columnNames[index];
     							if(keyColumns.W() > 0) {
-    								keyColumns.Be(", ");
+    								keyColumns.Append(", ");
     							}
-    							keyColumns.Be("[").Be(columnName).Be("]");
+    							keyColumns.Append("[").Append(columnName).Append("]");
     						}
     					}
     				}

@@ -630,7 +630,7 @@ namespace FacebookConnector
 			TextBuilder builder = new TextBuilder();
 			foreach (string target in targets)
 			{
-				builder.Be((builder.W() > 0 ? "," : "") + target);
+				builder.Append((builder.W() > 0 ? "," : "") + target);
 			}
 
 			return builder.ToString();
@@ -672,11 +672,11 @@ namespace FacebookConnector
 				char ch = name[index];
 				if ((index > 0) && ((ch >= 'A' && ch <= 'Z') || (!seenDigit && (seenDigit = (ch >= '0' && ch <= '9')) && lastUnderscore < index - 1)))
 				{
-					builder.Be("_");
+					builder.Append("_");
 					lastUnderscore = index;
 				}
 
-				builder.Be(lower[index]);
+				builder.Append(lower[index]);
 			}
 
 			return builder.ToString();

@@ -284,7 +284,7 @@ namespace FacebookConnector {
         ValueList<string> z = this.siblingLinks.H(q);
         TextBuilder ab = new TextBuilder();
         foreach (System.String ac in z) {
-          ab.Be(ac);
+          ab.Append(ac);
         }
         Writer.M(q, (System.String)Paths.M(q), ab.ToString());
       }
@@ -345,7 +345,7 @@ namespace FacebookConnector {
           ValueList<string> ac = this.siblingLinks.H(cursor.F());
           TextBuilder ad = new TextBuilder();
           foreach (System.String ae in ac) {
-            ad.Be(ae);
+            ad.Append(ae);
           }
           Writer.M(cursor.F(), (System.String)Paths.M(cursor.F()), ad.ToString());
           // The written key is removed by itself, so lists for other paths stay pending.
@@ -696,9 +696,9 @@ namespace FacebookConnector {
         // Only when separate lines are enabled, repeated values after the first are joined with
         // CRLF.
         if (separateLines && al.W() > 0) {
-          al.Be("\r\n");
+          al.Append("\r\n");
         }
-        al.Be(q.I());
+        al.Append(q.I());
         if (RepeatsEnabled() && ad < maxDepth) {
           System.Int32 ap = 0;
           // The first occurrence gets index 0 and each later one adds 1. For example three repeats

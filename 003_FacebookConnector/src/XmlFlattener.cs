@@ -181,7 +181,7 @@ namespace FacebookConnector
 			}
 			try
 			{
-				this.TextBuffer.Be(text);
+				this.TextBuffer.Append(text);
 			}
 			catch (System.Exception ex)
 			{
@@ -266,7 +266,7 @@ namespace FacebookConnector
 								int index;
 								for (index = 0; index < ElementStack.Size(); index++)
 								{
-									repeatPath.Be("/").Be(ElementStack.GetName(index));
+									repeatPath.Append("/").Append(ElementStack.GetName(index));
 								}
 								this.Writer.M(wildcardPath + "[_repeatpath]", "_repeatpath", repeatPath.ToString());
 								this.Writer.M(wildcardPath + "[_wildcardrepeatpath]", "_wildcardrepeatpath", Strings.Dg(wildcardPath, "%", "*"));
@@ -275,7 +275,7 @@ namespace FacebookConnector
 							// children are matched relative to it; offsets are recomputed from
 							// each "/" position.
 							PathBuffer.C(0);
-							PathBuffer.Be(wildcardPath);
+							PathBuffer.Append(wildcardPath);
 							int slash;
 							slash = - 1;
 							this.pathDepth = - 1;
@@ -420,7 +420,7 @@ namespace FacebookConnector
 			// Restores the parent text saved when this child began.
 			if (PendingText != null)
 			{
-				this.TextBuffer.Be(PendingText);
+				this.TextBuffer.Append(PendingText);
 				PendingText = null;
 			}
 			ElementStack.Pop();
@@ -432,7 +432,7 @@ namespace FacebookConnector
 			{
 				return ;
 			}
-			this.TextBuffer.Be(text);
+			this.TextBuffer.Append(text);
 		}
 
 		public void OnComment(System.String text)
@@ -568,7 +568,7 @@ namespace FacebookConnector
 			// Saves the buffer length before appending so PopPath can truncate back to the parent
 			// path exactly.
 			pathOffsets[this.pathDepth] = PathBuffer.W();
-			PathBuffer.Be(segment);
+			PathBuffer.Append(segment);
 		}
 		
 		protected internal void  PopPath()

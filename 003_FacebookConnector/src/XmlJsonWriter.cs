@@ -121,8 +121,8 @@ namespace FacebookConnector {
             string[] parts = Strings.Lp(column, "@");
             TextBuilder joined = new TextBuilder();
             for (int part = 0; part < parts.Length; part++) {
-              joined.Be(Strings.wC(parts[part]));
-              if (part < parts.Length - 1) joined.Be("@");
+              joined.Append(Strings.wC(parts[part]));
+              if (part < parts.Length - 1) joined.Append("@");
             }
             column = joined.ToString();
           } else {
@@ -295,10 +295,10 @@ namespace FacebookConnector {
         // /a becomes /a/b[1], a third /a/b[2].
         if (OccurrenceIndex >= 1) {
           if (indexPaths) {
-            PrimaryPathBuilder.Be("[").Be(OccurrenceIndex).Be("]");
+            PrimaryPathBuilder.Append("[").Append(OccurrenceIndex).Append("]");
           }
           if (serializingNested) {
-            nestedPath.Be("[").Be(OccurrenceIndex).Be("]");
+            nestedPath.Append("[").Append(OccurrenceIndex).Append("]");
           }
         }
       }
@@ -342,7 +342,7 @@ namespace FacebookConnector {
       // After the first error all events are ignored; writeError keeps that exception.
       if (writeError != null) return;
       try {
-        ValueBuilder.Be(data);
+        ValueBuilder.Append(data);
       } catch (Exception e) { writeError = e; }
     }
 
@@ -385,18 +385,18 @@ namespace FacebookConnector {
         depth++;
         ItemCount = PathIndex.GetSecondCount();
         PathLengths[depth] = PathBuilder.W();
-        PathBuilder.Be("/").Be(localName);
+        PathBuilder.Append("/").Append(localName);
         if (indexPaths) {
           PrimaryPathLengths[depth] = PrimaryPathBuilder.W();
-          PrimaryPathBuilder.Be("/").Be(localName);
+          PrimaryPathBuilder.Append("/").Append(localName);
         }
         if (wildcardEnabled) {
           SecondaryPathLengths[depth] = SecondaryPathBuilder.W();
-          SecondaryPathBuilder.Be("/").Be(localName);
+          SecondaryPathBuilder.Append("/").Append(localName);
         }
         if (serializingNested) {
           ArrayPathStarts.Add(nestedPath.W());
-          nestedPath.Be("/").Be(PrefixEnabled ? CurrentPrefix + ":" : "").Be(localName);
+          nestedPath.Append("/").Append(PrefixEnabled ? CurrentPrefix + ":" : "").Append(localName);
         }
         if (concatEnabled) {
           concatPath = indexPaths ? PrimaryPathBuilder.ToString() : PathBuilder.ToString();
@@ -417,7 +417,7 @@ namespace FacebookConnector {
             for (int level = 0; level <= depth; level++) {
               SecondaryPathLengths[level] = PrimaryPathLengths[level];
             }
-            SecondaryPathBuilder.Be(wildcard);
+            SecondaryPathBuilder.Append(wildcard);
             ArrayOwnerPath = path;
             OccurrenceIndex = 0;
             InArrayContext = true;
@@ -427,7 +427,7 @@ namespace FacebookConnector {
             arrayElementName = localName;
             ArrayOwnerPath = path;
             PrimaryPathBuilder.C(0);
-            PrimaryPathBuilder.Be(path);
+            PrimaryPathBuilder.Append(path);
             OccurrenceIndex = 0;
           }
         }
@@ -446,7 +446,7 @@ namespace FacebookConnector {
             nestedPath.C(0);
             ArrayPathStarts.Clear();
             ArrayPathStarts.Add(nestedPath.W());
-            nestedPath.Be("/").Be(PrefixEnabled ? CurrentPrefix + ":" : "").Be(localName);
+            nestedPath.Append("/").Append(PrefixEnabled ? CurrentPrefix + ":" : "").Append(localName);
             if (!indexPaths) TrackOccurrence(localName);
             if (nestedFormat == TYPE_XML) {
               if (primaryEmitter == null) {
@@ -495,19 +495,19 @@ namespace FacebookConnector {
             string text = PathIndex.GetSecondPathAt(item);
             if (HasPendingArray) {
               if (PendingValueBuilders.ContainsKey(target)) {
-                PendingValueBuilders.H(target).Be(concatSeparator).Be(text);
+                PendingValueBuilders.H(target).Append(concatSeparator).Append(text);
               } else {
                 PendingValueBuilders.k(target, new TextBuilder(text));
               }
             } else if (InArrayContext) {
               if (NestedValueBuilders.ContainsKey(target)) {
-                NestedValueBuilders.H(target).Be(concatSeparator).Be(text);
+                NestedValueBuilders.H(target).Append(concatSeparator).Append(text);
               } else {
                 NestedValueBuilders.k(target, new TextBuilder(text));
               }
             } else {
               if (DefaultValueBuilders.ContainsKey(target)) {
-                DefaultValueBuilders.H(target).Be(concatSeparator).Be(text);
+                DefaultValueBuilders.H(target).Append(concatSeparator).Append(text);
               } else {
                 DefaultValueBuilders.k(target, new TextBuilder(text));
               }
@@ -579,19 +579,19 @@ namespace FacebookConnector {
           string text = ValueIsNull ? "[null]" : ValueBuilder.ToString();
           if (HasPendingArray) {
             if (PendingValueBuilders.ContainsKey(path)) {
-              PendingValueBuilders.H(path).Be(concatSeparator).Be(text);
+              PendingValueBuilders.H(path).Append(concatSeparator).Append(text);
             } else {
               PendingValueBuilders.k(path, new TextBuilder(text));
             }
           } else if (InArrayContext) {
             if (NestedValueBuilders.ContainsKey(path)) {
-              NestedValueBuilders.H(path).Be(concatSeparator).Be(text);
+              NestedValueBuilders.H(path).Append(concatSeparator).Append(text);
             } else {
               NestedValueBuilders.k(path, new TextBuilder(text));
             }
           } else {
             if (DefaultValueBuilders.ContainsKey(path)) {
-              DefaultValueBuilders.H(path).Be(concatSeparator).Be(text);
+              DefaultValueBuilders.H(path).Append(concatSeparator).Append(text);
             } else {
               DefaultValueBuilders.k(path, new TextBuilder(text));
             }
@@ -777,7 +777,7 @@ namespace FacebookConnector {
 
     public void AppendAttributeValue(string uri, string data) {
       if (writeError != null) return;
-      ValueBuilder.Be(data);
+      ValueBuilder.Append(data);
     }
 
     public void WriteComment(String name) { }

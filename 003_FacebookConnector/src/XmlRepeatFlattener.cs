@@ -279,7 +279,7 @@ namespace FacebookConnector
 			this.repeatDepth += 1;
 			// Same offset scheme as PushPath so PopRepeatPath restores the parent repeat path.
 			repeatOffsets[this.repeatDepth] = RepeatPathBuffer.W();
-			RepeatPathBuffer.Be(segment);
+			RepeatPathBuffer.Append(segment);
 		}
 		private void  PopRepeatPath()
 		{

@@ -280,7 +280,7 @@ namespace FacebookConnector
 		}
 	}
 
-	/// <summary>A text builder: Be appends.</summary>
+	/// <summary>A text builder: Append appends.</summary>
 	internal sealed class TextBuilder
 	{
 		private readonly System.Text.StringBuilder text;
@@ -300,19 +300,19 @@ namespace FacebookConnector
 			text = new System.Text.StringBuilder(value);
 		}
 
-		public TextBuilder Be(object value)
+		public TextBuilder Append(object value)
 		{
 			text.Append(Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
 			return this;
 		}
 
-		public TextBuilder Be(char value)
+		public TextBuilder Append(char value)
 		{
 			text.Append(value);
 			return this;
 		}
 
-		public TextBuilder Be(string value)
+		public TextBuilder Append(string value)
 		{
 			text.Append(value);
 			return this;

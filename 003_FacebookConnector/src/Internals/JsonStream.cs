@@ -132,7 +132,7 @@ namespace FacebookConnector
 		{
 			Key = e;
 			pathMarks.Add(akf.W());
-			if (!Strings.IsNullOrEmpty(e)) akf.Be('/').Be(e);
+			if (!Strings.IsNullOrEmpty(e)) akf.Append('/').Append(e);
 			if (akp || ako) akn.Push(akp ? "{" : "[");
 			if ((akp || ako) && !Y.d() && aka.Contains(V.d(akf)) && (akp || A(akn, akn.G() - 1)))
 			{

@@ -532,7 +532,7 @@ namespace FacebookConnector
 				}
 				if (literal != null)
 				{
-					literal.Be(c);
+					literal.Append(c);
 				}
 			}
 			return false;
