@@ -376,7 +376,7 @@ namespace GoogleCalendarProvider
 				dataPlugin1.Connect();
 				dataPlugin1.BeginTransaction();
 
-				openTransactions.x(transactionKey, dataPlugin1);
+				openTransactions.Put(transactionKey, dataPlugin1);
 			}
 			
 			if (awe != null)
@@ -528,7 +528,7 @@ namespace GoogleCalendarProvider
 				String targetTableName = StringUtil.my(targetTable.GetFullName());
 
 				if (!tableMetadataCache.ContainsKey (targetTableName)) {
-					tableMetadataCache.x(targetTableName, new ColumnInfoCollection(E.GetColumns(targetTable.GetCatalog(), targetTable.GetSchema(), targetTable.GetName())));
+					tableMetadataCache.Put(targetTableName, new ColumnInfoCollection(E.GetColumns(targetTable.GetCatalog(), targetTable.GetSchema(), targetTable.GetName())));
 				}
 
 				destinationTableMeta = tableMetadataCache.getValue(targetTableName);
@@ -1111,7 +1111,7 @@ namespace GoogleCalendarProvider
 
 						columnName = ColumnAliasResolver.o(aliasToNameMap, tempTable, columnName, this.maxLength, this.normalizeColumnNames);
 
-						aliasToNameMap.x(tempTable.GetFullName() + "[" + StringUtil.my(columnName) + "]", columnName);
+						aliasToNameMap.Put(tempTable.GetFullName() + "[" + StringUtil.my(columnName) + "]", columnName);
 					}
 
 					if (needTransformColumnName)

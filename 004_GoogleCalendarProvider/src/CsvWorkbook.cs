@@ -10,7 +10,7 @@ namespace GoogleCalendarProvider
             this.sheets = new RecordList<CsvSheet>();
             // sheets.c() is read before the default sheet is added, so this line must stay ahead
             // of the Add.
-            this.sheetIndex.x("", this.sheets.c());
+            this.sheetIndex.Put("", this.sheets.c());
             this.sheets.Add(new CsvSheet(null));
         }
     }

@@ -1297,7 +1297,7 @@ namespace GoogleCalendarProvider
                 string name = fromQuery ? column.GetColumnAlias() : nested ? column.GetColumnName() + "::" + column.GetTableAlias() : column.GetColumnName();
                 SimpleList<EvdeFen.Sql.ColumnInfo> entry = new SimpleList<EvdeFen.Sql.ColumnInfo>();
                 entry.Add(column);
-                aliases.x(name.ToLower(), entry);
+                aliases.Put(name.ToLower(), entry);
             }
             SimpleList<EvdeFen.Sql.SqlTable> tables = ColumnNameValidator.g(table);
             plan.y(fromQuery, nested, tables, aliases, columns, this.outerColumnCount);

@@ -220,7 +220,7 @@ namespace GoogleCalendarProvider
                 {
                     // Keyed by the lower-cased table name, which is the form the resolver and
                     // visitor look it up by.
-                    tableColumns.x(select.GetTableName().ToLower(), new ColumnInfoCollection(columns));
+                    tableColumns.Put(select.GetTableName().ToLower(), new ColumnInfoCollection(columns));
                 }
 
                 MetadataColumnResolver resolver = new MetadataColumnResolver(connection);

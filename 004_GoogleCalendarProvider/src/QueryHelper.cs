@@ -1697,7 +1697,7 @@ namespace GoogleCalendarProvider {
       l = ConnectionStringUtil.xs(l, "/", "_");
       bool m = ConnectionStringUtil.IsNullOrEmpty(l);
       if (!m) {
-        h.x(b.GetColumnName().ToLower(), l.ToLower());
+        h.Put(b.GetColumnName().ToLower(), l.ToLower());
       }
     }
 

@@ -405,7 +405,7 @@ namespace GoogleCalendarProvider
         }
         public void AddFormField(String str, String str2)
         {
-            formFields.x(str, str2);
+            formFields.Put(str, str2);
         }
         public IList<String> GetConfigLines()
         {

@@ -900,7 +900,7 @@ namespace GoogleCalendarProvider
 						if (!ConnectionStringUtil.IsNullOrEmpty(text))
 						{
 							string key = text.ToUpper();
-							this.indexByKey.x(key, num);
+							this.indexByKey.Put(key, num);
 						}
 					}
 				}
@@ -1153,7 +1153,7 @@ namespace GoogleCalendarProvider
 							else
 							{
 								list2 = ColumnFilter.p(removeExtPseudoCols, text);
-								dictionary.x(text.ToUpper(), list2);
+								dictionary.Put(text.ToUpper(), list2);
 							}
 							if (!ColumnFilter.a(list2, current.GetColumnName()))
 							{

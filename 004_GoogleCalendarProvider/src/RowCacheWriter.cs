@@ -239,14 +239,14 @@ namespace GoogleCalendarProvider {
                         if (RowIndex.ContainsKey(key)) {
                             rowCount--;
                             // The stored copy is cloned because values is reused for every row.
-                            RowIndex.x(key, values.Clone());
+                            RowIndex.Put(key, values.Clone());
                             if (Logger != null)
                                 Logger.Log(SqlSession.aqo, "", "The current row with key = '" + key + "' is a duplicate.");
 
                             continue;
                         }
 
-                        RowIndex.x(key, null);
+                        RowIndex.Put(key, null);
                     }
 
                     // Adapter mode buffers rows in the table and flushes per batch; otherwise each
