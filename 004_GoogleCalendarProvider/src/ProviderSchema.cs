@@ -118,7 +118,7 @@ namespace GoogleCalendarProvider {
 			NodeEnumerator keys = current.L();
 			string[] res = new string[current.g()];
 			int i3 = 0;
-			while(keys.bO()) res[i3++] = (string)keys.bi();
+			while(keys.MoveNext()) res[i3++] = (string)keys.GetCurrent();
 			return res;
 		}
 		

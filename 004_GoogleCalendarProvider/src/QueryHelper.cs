@@ -1718,8 +1718,8 @@ namespace GoogleCalendarProvider {
       int k = b.U();
       ObjectDictionary m = new ObjectDictionary();
       NodeEnumerator q = h.H();
-      for (; q.bO(); ) {
-        string s = (string)q.bi();
+      for (; q.MoveNext(); ) {
+        string s = (string)q.GetCurrent();
         string y = (string)h.M(s);
         m.H(k, y);
         b.H(s.ToLower(), k);
@@ -1728,8 +1728,8 @@ namespace GoogleCalendarProvider {
 
       h.Clear();
       q = m.H();
-      for (; q.bO(); ) {
-        k = (int)q.bi();
+      for (; q.MoveNext(); ) {
+        k = (int)q.GetCurrent();
         h.H(k, m.M(k));
       }
     }
@@ -1741,8 +1741,8 @@ namespace GoogleCalendarProvider {
       }
 
       NodeEnumerator l = k.H();
-      for (; l.bO(); ) {
-        int m = (int)l.bi();
+      for (; l.MoveNext(); ) {
+        int m = (int)l.GetCurrent();
         // Indexes inside the list are set in place; indexes past the end use the other call.
         bool q = h.v() < m + 1;
         if (!q) {

@@ -37,9 +37,9 @@ namespace GoogleCalendarProvider
                 }
             }
             NodeEnumerator attributes = parseNode.cra.c();
-            while (attributes.bO())
+            while (attributes.MoveNext())
             {
-                ParseElement attribute = (ParseElement)attributes.bi();
+                ParseElement attribute = (ParseElement)attributes.GetCurrent();
                 string name = attribute.S();
                 string value = attribute.Y();
                 if (name.ToLower().StartsWith("user"))
@@ -92,9 +92,9 @@ namespace GoogleCalendarProvider
             {
                 CallbackList children = node.N();
                 NodeEnumerator enumerator = children.c();
-                while (enumerator.bO())
+                while (enumerator.MoveNext())
                 {
-                    ParseNode child = (ParseNode)enumerator.bi();
+                    ParseNode child = (ParseNode)enumerator.GetCurrent();
                     KeywordBase keyword = (KeywordBase)child.crg;
                     if (keyword != null)
                     {
@@ -467,9 +467,9 @@ namespace GoogleCalendarProvider
             emitter.T().J(")) {").f().M();
             CallbackList children = node.N();
             NodeEnumerator enumerator = children.c();
-            while (enumerator.bO())
+            while (enumerator.MoveNext())
             {
-                ParseNode child = (ParseNode)enumerator.bi();
+                ParseNode child = (ParseNode)enumerator.GetCurrent();
                 KeywordBase keyword = (KeywordBase)child.crg;
                 if (keyword != null)
                 {

@@ -105,13 +105,13 @@ namespace GoogleCalendarProvider {
 	}
 
 	/// <summary>
-	/// Walks a collection: bO moves to the next item and says whether there is one, bi returns it.
+	/// Walks a collection: MoveNext moves to the next item and says whether there is one, GetCurrent returns it.
 	/// </summary>
 	internal class NodeEnumerator {
 		private readonly IEnumerator inner;
 		public NodeEnumerator(IEnumerator inner) { this.inner = inner; }
-		public bool bO() { return inner.MoveNext(); }
-		public object bi() { return inner.Current; }
+		public bool MoveNext() { return inner.MoveNext(); }
+		public object GetCurrent() { return inner.Current; }
 	}
 
 	/// <summary>
