@@ -76,7 +76,7 @@ namespace ODataProvider
 		public ExecutionTicket m(string scriptName)
 		{
 			string location = connection.GetLocation();
-			if (StringHelper.GD(location)) return null;
+			if (StringHelper.IsNullOrEmpty(location)) return null;
 			string path = System.IO.Path.Combine(location, scriptName);
 			return System.IO.File.Exists(path) ? new ExecutionTicket(path) : null;
 		}
@@ -425,7 +425,7 @@ namespace ODataProvider
 			{
 				BuilderState row = rows[i];
 				string name = row.GetValue("ColumnName") ?? row.GetValue("name");
-				if (StringHelper.GD(name)) continue;
+				if (StringHelper.IsNullOrEmpty(name)) continue;
 				int size = StringHelper.ToInt(row.GetValue("Length"), 2000);
 				columns.Y(new ColumnInfo(name, ColumnInfo.DATA_TYPE_VARCHAR, size));
 			}

@@ -33,7 +33,7 @@ namespace ODataProvider
 		public static CultureInfo JA(string name) { return StringHelper.EqualsIgnoreCase(name, "Current") ? CultureInfo.CurrentCulture : Jn(name); }
 
 		/// <summary>The culture of the name; the invariant one when there is none.</summary>
-		public static CultureInfo Jn(string name) { return StringHelper.GD(name) ? CultureInfo.InvariantCulture : CultureInfo.GetCultureInfo(name); }
+		public static CultureInfo Jn(string name) { return StringHelper.IsNullOrEmpty(name) ? CultureInfo.InvariantCulture : CultureInfo.GetCultureInfo(name); }
 
 		/// <summary>The text as a value of the type code (null stays null; text types stay text).</summary>
 		public object h(string text, int dataType, int scale)

@@ -57,7 +57,7 @@ namespace ODataProvider
 		private bool? GetFlag(string name)
 		{
 			string value = Get(name);
-			if (StringHelper.GD(value)) return null;
+			if (StringHelper.IsNullOrEmpty(value)) return null;
 			return StringHelper.ToBool(value, false);
 		}
 
@@ -98,7 +98,7 @@ namespace ODataProvider
 		}
 
 		/// <summary>Whether the connection is taken from the pool (a pool key is set).</summary>
-		public bool pM() { return !StringHelper.GD(K()); }
+		public bool pM() { return !StringHelper.IsNullOrEmpty(K()); }
 		public string K() { return Get("connectionpoolkey"); }
 
 		public string O() { return Get("authscheme"); }
@@ -112,7 +112,7 @@ namespace ODataProvider
 
 		/// <summary>The log file and its verbosity (-1 when no log file is set).</summary>
 		public string GetLogFile() { return Get("logfile"); }
-		public int GetVerbosity() { return StringHelper.GD(GetLogFile()) ? -1 : GetInt("verbosity", 1); }
+		public int GetVerbosity() { return StringHelper.IsNullOrEmpty(GetLogFile()) ? -1 : GetInt("verbosity", 1); }
 		public string i() { return Get("connectionid"); }
 		public bool? MD() { return GetFlag("hiderequestfromlogfile"); }
 		public bool? MS() { return GetFlag("hideresponsefromlogfile"); }
@@ -121,7 +121,7 @@ namespace ODataProvider
 		{
 			ValueList<string> names = new ValueList<string>();
 			string value = Get("redactednames");
-			if (!StringHelper.GD(value)) foreach (string name in value.Split(',')) names.Add(name.Trim());
+			if (!StringHelper.IsNullOrEmpty(value)) foreach (string name in value.Split(',')) names.Add(name.Trim());
 			return names;
 		}
 
@@ -207,7 +207,7 @@ namespace ODataProvider
 		public int[] eh()
 		{
 			string value = Get("retrystatuscodes");
-			if (StringHelper.GD(value)) return new int[0];
+			if (StringHelper.IsNullOrEmpty(value)) return new int[0];
 			List<int> codes = new List<int>();
 			foreach (string code in value.Split(',')) codes.Add(StringHelper.ToInt(code.Trim(), 0));
 			return codes.ToArray();
@@ -217,7 +217,7 @@ namespace ODataProvider
 		public string[] en()
 		{
 			string value = Get("retryerrors");
-			return StringHelper.GD(value) ? new string[0] : value.Split('|');
+			return StringHelper.IsNullOrEmpty(value) ? new string[0] : value.Split('|');
 		}
 
 		/// <summary>Whether failed connections are retried.</summary>
@@ -343,7 +343,7 @@ namespace ODataProvider
 		/// <summary>The server's message: the message of the error the body holds, else the body's text.</summary>
 		public string a()
 		{
-			string charset = StringHelper.GD(request.h()) ? "utf-8" : request.h();
+			string charset = StringHelper.IsNullOrEmpty(request.h()) ? "utf-8" : request.h();
 			string text = Encoding.GetEncoding(charset).GetString(this.body.ToArray()).Trim();
 			if (text.Length == 0) return null;
 			try
@@ -522,7 +522,7 @@ namespace ODataProvider
 
 		private void Send(string target, string verb, bool withBody)
 		{
-			if (StringHelper.GD(target)) throw new ClientException("No URL specified.");
+			if (StringHelper.IsNullOrEmpty(target)) throw new ClientException("No URL specified.");
 			HttpWebRequest request = (HttpWebRequest)WebRequest.Create(target);
 			request.Method = verb;
 			request.AllowAutoRedirect = this.followRedirects != 0;
@@ -650,7 +650,7 @@ namespace ODataProvider
 			}
 			this.receivedHeaders = received.ToString();
 			string setCookie = response.Headers["Set-Cookie"];
-			if (!StringHelper.GD(setCookie) && this.listener != null)
+			if (!StringHelper.IsNullOrEmpty(setCookie) && this.listener != null)
 			{
 				foreach (string one in setCookie.Split(','))
 				{
@@ -724,7 +724,7 @@ namespace ODataProvider
 		public static string q(string url, string poolKey, string certStore, string certSubject)
 		{
 			string key = poolKey;
-			if (StringHelper.GD(key))
+			if (StringHelper.IsNullOrEmpty(key))
 			{
 				try
 				{
@@ -785,13 +785,13 @@ namespace ODataProvider
 		/// <summary>The text as bytes of the charset (null stays null).</summary>
 		public static byte[] Ug(string text, string charset)
 		{
-			return text == null ? null : Encoding.GetEncoding(GD(charset) ? "utf-8" : charset).GetBytes(text);
+			return text == null ? null : Encoding.GetEncoding(IsNullOrEmpty(charset) ? "utf-8" : charset).GetBytes(text);
 		}
 
 		/// <summary>Bytes of the charset as text ("" for none).</summary>
 		public static string UP(byte[] data, string charset)
 		{
-			return data == null ? "" : Encoding.GetEncoding(GD(charset) ? "utf-8" : charset).GetString(data);
+			return data == null ? "" : Encoding.GetEncoding(IsNullOrEmpty(charset) ? "utf-8" : charset).GetString(data);
 		}
 
 		/// <summary>A part of the bytes as UTF-8 text.</summary>
@@ -821,7 +821,7 @@ namespace ODataProvider
 		/// <summary>A certificate setting: the text of the file it names, else the value itself.</summary>
 		public static string F(string value, bool binary)
 		{
-			if (!GD(value) && j(value) && File.Exists(value)) return binary ? ToBase64(File.ReadAllBytes(value)) : File.ReadAllText(value);
+			if (!IsNullOrEmpty(value) && j(value) && File.Exists(value)) return binary ? ToBase64(File.ReadAllBytes(value)) : File.ReadAllText(value);
 			return value;
 		}
 
@@ -849,7 +849,7 @@ namespace ODataProvider
 		public static string bN(string text) { return text == null ? "" : text.TrimEnd('\r', '\n'); }
 
 		/// <summary>The text of a file in the charset.</summary>
-		public static string T(string file, string charset) { return File.ReadAllText(file, Encoding.GetEncoding(GD(charset) ? "utf-8" : charset)); }
+		public static string T(string file, string charset) { return File.ReadAllText(file, Encoding.GetEncoding(IsNullOrEmpty(charset) ? "utf-8" : charset)); }
 
 		/// <summary>All the bytes of a source.</summary>
 		public static byte[] V(FileSource source)
@@ -881,7 +881,7 @@ namespace ODataProvider
 		/// <summary>Keeps downloaded data: in the file when one is named, else as the FileData output (base64).</summary>
 		public static void j(CommandArguments args, byte[] data, string file)
 		{
-			if (GD(file)) args.SetProperty("FileData", ToBase64(data));
+			if (IsNullOrEmpty(file)) args.SetProperty("FileData", ToBase64(data));
 			else File.WriteAllBytes(file, data ?? new byte[0]);
 		}
 
@@ -977,10 +977,10 @@ namespace ODataProvider
 		/// </summary>
 		public static string j(ValueList<string> names, string text, string host, bool body)
 		{
-			if (GD(text) || names == null) return text;
+			if (IsNullOrEmpty(text) || names == null) return text;
 			foreach (string name in names)
 			{
-				if (GD(name)) continue;
+				if (IsNullOrEmpty(name)) continue;
 				text = System.Text.RegularExpressions.Regex.Replace(text, "(?i)(\\b" + System.Text.RegularExpressions.Regex.Escape(name) + "=)[^&\\s]*", "$1[redacted]");
 				if (body) text = System.Text.RegularExpressions.Regex.Replace(text, "(?i)(\"" + System.Text.RegularExpressions.Regex.Escape(name) + "\"\\s*:\\s*\")[^\"]*", "$1[redacted]");
 			}
@@ -1079,7 +1079,7 @@ namespace ODataProvider
 		public byte[] h(HttpRequestHandler handler, string method)
 		{
 			handler.SetListener(this);
-			try { handler.ExecuteMethod(StringHelper.GD(method) ? "get" : method.ToLower()); }
+			try { handler.ExecuteMethod(StringHelper.IsNullOrEmpty(method) ? "get" : method.ToLower()); }
 			finally { handler.Reset(); }
 			ByteStream file = handler.GetRequest().ResponseFile;
 			if (file != null) using (file) file.gI(this.body.ToArray(), 0, (int)this.body.Length);
@@ -1097,7 +1097,7 @@ namespace ODataProvider
 		public string m(HttpRequestHandler handler, string method, string charset)
 		{
 			byte[] data = h(handler, method);
-			return (StringHelper.GD(charset) ? Encoding.UTF8 : Encoding.GetEncoding(charset)).GetString(data ?? new byte[0]);
+			return (StringHelper.IsNullOrEmpty(charset) ? Encoding.UTF8 : Encoding.GetEncoding(charset)).GetString(data ?? new byte[0]);
 		}
 
 		public string N(HttpRequestHandler handler, string method)

@@ -40,7 +40,7 @@ namespace ODataProvider
 		{
 			foreach (string name in connection.GetNames())
 			{
-				if (name.StartsWith("OAuth", StringComparison.OrdinalIgnoreCase) && GD(settings.GetValue(name))) settings.AI(name, connection.GetValue(name));
+				if (name.StartsWith("OAuth", StringComparison.OrdinalIgnoreCase) && IsNullOrEmpty(settings.GetValue(name))) settings.AI(name, connection.GetValue(name));
 			}
 		}
 	}

@@ -57,7 +57,7 @@ namespace ODataProvider
 
 		private static long ParseSize(string text)
 		{
-			if (StringHelper.GD(text)) return -1;
+			if (StringHelper.IsNullOrEmpty(text)) return -1;
 			string value = text.Trim().ToUpperInvariant();
 			long factor = 1;
 			if (value.EndsWith("KB")) { factor = 1024; value = value.Substring(0, value.Length - 2); }
@@ -143,7 +143,7 @@ namespace ODataProvider
 			if (logger != null) logger.Write(level, message);
 		}
 
-		public void Log(int logLevel, string code, string message) { this.Write(logLevel, StringHelper.GD(code) ? message : code + "\t" + message); }
+		public void Log(int logLevel, string code, string message) { this.Write(logLevel, StringHelper.IsNullOrEmpty(code) ? message : code + "\t" + message); }
 
 		public void Log(int logLevel, string code, byte[] message) { this.Log(logLevel, code, message, 0, message == null ? 0 : message.Length); }
 
@@ -201,7 +201,7 @@ namespace ODataProvider
 		public void Log(int logLevel, string code, string message)
 		{
 			if (logLevel != -1 && logLevel > this.verbosity) return;
-			this.writer.X(StringHelper.GD(code) ? message : code + "\t" + message);
+			this.writer.X(StringHelper.IsNullOrEmpty(code) ? message : code + "\t" + message);
 		}
 
 		public void Log(int logLevel, string code, byte[] message) { this.Log(logLevel, code, message, 0, message == null ? 0 : message.Length); }

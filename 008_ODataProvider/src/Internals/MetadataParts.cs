@@ -338,7 +338,7 @@ namespace ODataProvider
 			{
 				foreach (RunningQuery query in running)
 				{
-					if ((StringHelper.GD(connectionId) || query.n == connectionId) && (StringHelper.GD(id) || query.E == id)) found.Add(query);
+					if ((StringHelper.IsNullOrEmpty(connectionId) || query.n == connectionId) && (StringHelper.IsNullOrEmpty(id) || query.E == id)) found.Add(query);
 				}
 			}
 			return found.ToArray();
@@ -550,7 +550,7 @@ namespace ODataProvider
 			bool isGenerated, object unused2, ColumnIndexMap extraInfo)
 		{
 			SharePointProvider.RequestParameters info = new SharePointProvider.RequestParameters();
-			if (!StringHelper.GD(extra))
+			if (!StringHelper.IsNullOrEmpty(extra))
 			{
 				foreach (KeyValuePair<string, object> pair in ColumnProvider.O(extra)) info.Add(pair.Key, (string)pair.Value);
 			}
@@ -567,7 +567,7 @@ namespace ODataProvider
 		public static ValueList<PseudoColumnSetting> Uk(string setting, string tablePattern)
 		{
 			ValueList<PseudoColumnSetting> columns = new ValueList<PseudoColumnSetting>();
-			if (StringHelper.GD(setting)) return columns;
+			if (StringHelper.IsNullOrEmpty(setting)) return columns;
 			foreach (string entry in StringHelper.Split(setting, true, ','))
 			{
 				int equals = entry.IndexOf('=');

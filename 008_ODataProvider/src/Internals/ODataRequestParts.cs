@@ -106,7 +106,7 @@ namespace ODataProvider
 		public static byte[] bI(byte[] data) { using (System.Security.Cryptography.MD5 md5 = System.Security.Cryptography.MD5.Create()) return md5.ComputeHash(data); }
 
 		/// <summary>The extension of the file path (".txt"; "" when it has none).</summary>
-		public static string h(string path) { return GD(path) ? "" : Path.GetExtension(path); }
+		public static string h(string path) { return IsNullOrEmpty(path) ? "" : Path.GetExtension(path); }
 
 		/// <summary>Whether the text is a whole number.</summary>
 		public static bool Gk(string text)

@@ -132,11 +132,11 @@ namespace ODataProvider
 		public static void tu(BuilderState result, SqlCollection<SqlColumn> columns)
 		{
 			string count = result.GetValue("count");
-			if (StringHelper.GD(count) || columns == null) return;
+			if (StringHelper.IsNullOrEmpty(count) || columns == null) return;
 			foreach (SqlColumn column in columns)
 			{
 				if (column is SqlFormulaColumn && string.Equals(column.GetColumnName(), "COUNT", StringComparison.OrdinalIgnoreCase))
-					result.AI(StringHelper.GD(column.GetAlias()) ? column.GetColumnName() : column.GetAlias(), count);
+					result.AI(StringHelper.IsNullOrEmpty(column.GetAlias()) ? column.GetColumnName() : column.GetAlias(), count);
 			}
 		}
 	}

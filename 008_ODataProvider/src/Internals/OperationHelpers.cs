@@ -38,7 +38,7 @@ namespace ODataProvider
 		}
 
 		/// <summary>The first text that is not empty, else the second.</summary>
-		public static string Coalesce(string first, string second) { return GD(first) ? second : first; }
+		public static string Coalesce(string first, string second) { return IsNullOrEmpty(first) ? second : first; }
 
 		public static string a(string text, int start) { return TextHelper.Substring(text, start); }
 
@@ -94,7 +94,7 @@ namespace ODataProvider
 			for (int i = 0; i < proxy.Length; i += 2)
 			{
 				string value = connection.GetConnectionProperty(proxy[i]);
-				if (!StringHelper.GD(value)) properties.AI(proxy[i + 1], value);
+				if (!StringHelper.IsNullOrEmpty(value)) properties.AI(proxy[i + 1], value);
 			}
 		}
 	}

@@ -11,7 +11,7 @@ namespace ODataProvider
 		/// <summary>The number of a client certificate store type by name (USER 0, MACHINE 1, PFXFILE 2 ...); none given is USER, an unknown name -1.</summary>
 		public static int WY(string name)
 		{
-			if (GD(name)) return 0;
+			if (IsNullOrEmpty(name)) return 0;
 			return Array.IndexOf(certificateStoreTypes, name.Trim().ToUpperInvariant());
 		}
 
@@ -52,7 +52,7 @@ namespace ODataProvider
 		public static void ApplyCertificateFilter(CommandArguments args, object listener)
 		{
 			string accepted = args == null ? null : args.GetVariable("sslcert");
-			if (GD(accepted)) return;
+			if (IsNullOrEmpty(accepted)) return;
 			System.Net.ServicePointManager.ServerCertificateValidationCallback = (sender, certificate, chain, errors) =>
 				CertificateFilter.AcceptsCertificate(args, certificate == null ? null : certificate.GetRawCertData(), errors == System.Net.Security.SslPolicyErrors.None);
 		}
@@ -89,7 +89,7 @@ namespace ODataProvider
 		/// <summary>The same check against the certificate setting given (the log file is not written).</summary>
 		public static bool AcceptsCertificate(string wanted, string logFile, byte[] certificate, bool accepted)
 		{
-			if (StringHelper.GD(wanted) || string.Equals(wanted.Trim(), "TRUSTED", StringComparison.OrdinalIgnoreCase)) return accepted;
+			if (StringHelper.IsNullOrEmpty(wanted) || string.Equals(wanted.Trim(), "TRUSTED", StringComparison.OrdinalIgnoreCase)) return accepted;
 			if (wanted.Trim() == "*") return true;
 			if (certificate == null) return false;
 			string body = wanted.Replace("-----BEGIN CERTIFICATE-----", "").Replace("-----END CERTIFICATE-----", "").Replace("\r", "").Replace("\n", "").Trim();

@@ -95,7 +95,7 @@ namespace ODataProvider
 		/// <summary>Writes the date and time values of the parameters as text in the source datetime format.</summary>
 		public static void b(EvdeFen.Sql.SqlParser statement, EvdeFen.Sql.QueryParameterCollection parameters, string dateTimeFormat)
 		{
-			if (parameters == null || StringHelper.GD(dateTimeFormat)) return;
+			if (parameters == null || StringHelper.IsNullOrEmpty(dateTimeFormat)) return;
 			foreach (EvdeFen.Sql.QueryParameter parameter in parameters)
 				if (parameter.GetOriginalValue() is System.DateTime)
 					parameter.SetValue(((System.DateTime)parameter.GetOriginalValue()).ToString(dateTimeFormat, System.Globalization.CultureInfo.InvariantCulture));

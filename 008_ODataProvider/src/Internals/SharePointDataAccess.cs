@@ -535,11 +535,11 @@ namespace ODataProvider
 			int timeout = connection.GetIntProperty("Timeout", 60);
 			if (timeout > 0) settings.bj(timeout);
 			string proxyServer = connection.GetConnectionProperty("ProxyServer");
-			if (!StringHelper.GD(proxyServer))
+			if (!StringHelper.IsNullOrEmpty(proxyServer))
 			{
 				System.Net.WebProxy proxy = new System.Net.WebProxy(proxyServer, connection.GetIntProperty("ProxyPort", 80));
 				string proxyUser = connection.GetConnectionProperty("ProxyUser");
-				if (!StringHelper.GD(proxyUser)) proxy.Credentials = new System.Net.NetworkCredential(proxyUser, connection.GetConnectionProperty("ProxyPassword"));
+				if (!StringHelper.IsNullOrEmpty(proxyUser)) proxy.Credentials = new System.Net.NetworkCredential(proxyUser, connection.GetConnectionProperty("ProxyPassword"));
 				settings.rN(proxy);
 			}
 			return client;
@@ -630,24 +630,24 @@ namespace ODataProvider
 			else if (view[0] == "Permissions")
 			{
 				// With an ItemID the script lists the item's members (sharepointadoListMembers), which this provider does not have.
-				if (!StringHelper.GD(input.GetValue("ItemID"))) throw ErrorFactory2.Create("ExecutionException", "The members of an item (Permissions with an ItemID) are not listed in this build.");
+				if (!StringHelper.IsNullOrEmpty(input.GetValue("ItemID"))) throw ErrorFactory2.Create("ExecutionException", "The members of an item (Permissions with an ItemID) are not listed in this build.");
 				new ObjectPermissionsActivity().Execute(args);
 			}
 			else if (view[0] == "Subsites") new GetSubsite().Execute(args);
 			else if (view[0] == "FileVersions")
 			{
-				if (StringHelper.GD(input.GetValue("Library"))) throw ErrorFactory2.Create("ExecutionException", "A Library must be specified when selecting available file versions from FileVersions.");
-				if (StringHelper.GD(input.GetValue("File"))) throw ErrorFactory2.Create("ExecutionException", "A File must be specified when selecting the available file versions from FileVersions.");
+				if (StringHelper.IsNullOrEmpty(input.GetValue("Library"))) throw ErrorFactory2.Create("ExecutionException", "A Library must be specified when selecting available file versions from FileVersions.");
+				if (StringHelper.IsNullOrEmpty(input.GetValue("File"))) throw ErrorFactory2.Create("ExecutionException", "A File must be specified when selecting the available file versions from FileVersions.");
 				new ListFileVersions().Execute(args);
 			}
 			else if (view[0] == "Attachments")
 			{
-				if (StringHelper.GD(input.GetValue("List")) || StringHelper.GD(input.GetValue("ItemID"))) throw ErrorFactory2.Create("ExecutionException", "Both a List and an ItemId must be specified to return Attachments.");
+				if (StringHelper.IsNullOrEmpty(input.GetValue("List")) || StringHelper.IsNullOrEmpty(input.GetValue("ItemID"))) throw ErrorFactory2.Create("ExecutionException", "Both a List and an ItemId must be specified to return Attachments.");
 				new ListAttachmentsActivity().Execute(args);
 			}
 			else
 			{
-				if (StringHelper.GD(input.GetValue("List")) && StringHelper.GD(input.GetValue("ID"))) throw ErrorFactory2.Create("ExecutionException", "Please specify the List you are requesting Views for in your query.");
+				if (StringHelper.IsNullOrEmpty(input.GetValue("List")) && StringHelper.IsNullOrEmpty(input.GetValue("ID"))) throw ErrorFactory2.Create("ExecutionException", "Please specify the List you are requesting Views for in your query.");
 				args.GetRows().AddRange(RunViewOperation("spsListViews", input, null, parameters));
 			}
 			List<BuilderState> rows = new List<BuilderState>();
@@ -676,7 +676,7 @@ namespace ODataProvider
 			foreach (string[] field in reader.Fields)
 			{
 				string type = field[0], internalName = field[1];
-				string name = displayNames && !StringHelper.GD(field[2]) ? field[2] : internalName;
+				string name = displayNames && !StringHelper.IsNullOrEmpty(field[2]) ? field[2] : internalName;
 				if (columns.FindIndex(null, name) >= 0) continue;
 				SharePointProvider.RequestParameters extra = new SharePointProvider.RequestParameters();
 				extra.Add("internalcolumnname", internalName);
@@ -746,12 +746,12 @@ namespace ODataProvider
 					foreach (ColumnInfo info in infos)
 					{
 						string value = client.FindMatchingValue(i, "ows_" + info.GetExtraInfo("internalcolumnname"));
-						row.AI(info.GetColumnName(), StringHelper.GD(value) ? null : value);
+						row.AI(info.GetColumnName(), StringHelper.IsNullOrEmpty(value) ? null : value);
 					}
 					rows.Add(row);
 				}
 			}
-			while (!StringHelper.GD(client.GetNextPageToken()));
+			while (!StringHelper.IsNullOrEmpty(client.GetNextPageToken()));
 			return rows;
 		}
 

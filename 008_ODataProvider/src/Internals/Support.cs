@@ -12,7 +12,7 @@ namespace ODataProvider
 		{
 			if (error == null) return "";
 			string message = error.Message;
-			if (StringHelper.GD(message) && error.InnerException != null) return GetMessage(error.InnerException);
+			if (StringHelper.IsNullOrEmpty(message) && error.InnerException != null) return GetMessage(error.InnerException);
 			return message;
 		}
 

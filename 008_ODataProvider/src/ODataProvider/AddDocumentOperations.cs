@@ -30,13 +30,13 @@ namespace ODataProvider{
 			string text = a.GetVariable("file");
 			string name = a.GetVariable("name");
 			string text2 = a.GetVariable("comment");
-			flag = StringHelper.GD(text);
+			flag = StringHelper.IsNullOrEmpty(text);
 			if (flag)
 			{
 				throw ErrorMessages.CreateError("SharePoint Exception", "The local filename is invalid.", new object[0]);
 			}
 
-			flag = StringHelper.GD(name);
+			flag = StringHelper.IsNullOrEmpty(name);
 			if (flag)
 			{
 				FileService cUm = (FileService)a.GetService("file.service");

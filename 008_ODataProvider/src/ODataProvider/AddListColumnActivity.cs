@@ -16,23 +16,23 @@ writer.Y();
 int row=writer.V()-1;
 writer.h(row, columnName);
 // With no DisplayName given, the internal column name is also used as the display name.
-writer.V(row, StringHelper.GD(args.GetVariable("DisplayName"))?columnName:args.GetVariable("DisplayName"));
-if(!StringHelper.GD(args.GetVariable("DefaultValue")))writer.Y(row, args.GetVariable("DefaultValue"));
-if(!StringHelper.GD(args.GetVariable("ColumnType")))writer.a(row, SharePointConnectionBuilder.MapColumnType(args.GetVariable("ColumnType")));
-if(!StringHelper.GD(args.GetVariable("MaxLength"))) {
+writer.V(row, StringHelper.IsNullOrEmpty(args.GetVariable("DisplayName"))?columnName:args.GetVariable("DisplayName"));
+if(!StringHelper.IsNullOrEmpty(args.GetVariable("DefaultValue")))writer.Y(row, args.GetVariable("DefaultValue"));
+if(!StringHelper.IsNullOrEmpty(args.GetVariable("ColumnType")))writer.a(row, SharePointConnectionBuilder.MapColumnType(args.GetVariable("ColumnType")));
+if(!StringHelper.IsNullOrEmpty(args.GetVariable("MaxLength"))) {
 // A MaxLength that cannot be parsed falls back to 2000.
 var maxLength=StringHelper.ToInt(args.GetVariable("MaxLength"),2000);
 writer.q(row,maxLength);
 }
-if(!StringHelper.GD(args.GetVariable("PrimaryKey"))) {
+if(!StringHelper.IsNullOrEmpty(args.GetVariable("PrimaryKey"))) {
 var primaryKey=StringHelper.ToBool(args.GetVariable("PrimaryKey"),false);
 writer.u(row,primaryKey);
 }
-if(!StringHelper.GD(args.GetVariable("ReadOnly"))) {
+if(!StringHelper.IsNullOrEmpty(args.GetVariable("ReadOnly"))) {
 var readOnly=StringHelper.ToBool(args.GetVariable("ReadOnly"),false);
 writer.W(row,readOnly);
 }
-if(!StringHelper.GD(args.GetVariable("Required"))) {
+if(!StringHelper.IsNullOrEmpty(args.GetVariable("Required"))) {
 var required=StringHelper.ToBool(args.GetVariable("Required"),false);
 writer.G(row,required);
 }

@@ -18,7 +18,7 @@ try {
 writer.X(args.GetVariable("list"));
 // The option is passed only when the caller sets it, so an empty value leaves the server default
 // in place.
-if(!StringHelper.GD(args.GetVariable("continueonerror")))writer.Pe("ContinueOnError="+args.GetVariable("continueonerror"));
+if(!StringHelper.IsNullOrEmpty(args.GetVariable("continueonerror")))writer.Pe("ContinueOnError="+args.GetVariable("continueonerror"));
 }catch(Exception ex) {
 SharePointConnectionBuilder.LogDiagnosticsWithException(args,writer,ex);
 throw new ClientException(ex);
@@ -30,8 +30,8 @@ if(nameCount!=valueCount) {
 throw ErrorMessages.CreateError("SharePoint Exception","Your parameter names and values must contain the same number of entries.",new object[0]);
 }
 try {
-if(!StringHelper.GD(args.GetVariable("subfolder")))writer.Pe("Subfolder="+args.GetVariable("subfolder"));
-if(!StringHelper.GD(args.GetVariable("itemcount"))) {
+if(!StringHelper.IsNullOrEmpty(args.GetVariable("subfolder")))writer.Pe("Subfolder="+args.GetVariable("subfolder"));
+if(!StringHelper.IsNullOrEmpty(args.GetVariable("itemcount"))) {
 var itemCount=StringHelper.ToInt(args.GetVariable("itemcount"));
 int row=0;
 // In bulk mode each row takes the same fieldname# columns; a row's value is read from the input
@@ -70,11 +70,11 @@ writer.u();
 SharePointConnectionBuilder.LogDiagnosticsWithException(args,writer,ex);
 // In bulk mode error 909 is logged but not raised, so the remaining output is still produced; in
 // single mode every batch error is raised.
-if(StringHelper.GD(args.GetVariable("itemcount"))||ex.G()!=909)
+if(StringHelper.IsNullOrEmpty(args.GetVariable("itemcount"))||ex.G()!=909)
 throw new ClientException(ex);
 }
 SharePointConnectionBuilder.LogDiagnostics(args,writer);
-if(!StringHelper.GD(args.GetVariable("itemcount"))) {
+if(!StringHelper.IsNullOrEmpty(args.GetVariable("itemcount"))) {
 args.SetProperty("soapresponse",writer.Pe("SOAPResponse"));
 args.PushResult();
 }else {

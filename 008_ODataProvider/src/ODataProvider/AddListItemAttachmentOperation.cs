@@ -17,7 +17,7 @@ namespace ODataProvider{
 			}
 
 			string text = enclosure.Pe("HttpCookies");
-			flag = !StringHelper.GD(text);
+			flag = !StringHelper.IsNullOrEmpty(text);
 			if (flag)
 			{
 				enclosure.Pe("HttpCookies=" + text);
@@ -44,7 +44,7 @@ namespace ODataProvider{
 				stateEnumeratorEnclosure.SetValue(enclosure.Pe("SOAPResponse"));
 				stateEnumeratorEnclosure.SetStringValue("/soap:Envelope/soap:Body/AddAttachmentResponse/AddAttachmentResult/");
 				string text5 = a.GetVariable("siteurl");
-				flag = !StringHelper.GD(text5);
+				flag = !StringHelper.IsNullOrEmpty(text5);
 				if (flag)
 				{
 					text5 = (text5.EndsWith("/") ? text5 : (text5 + "/"));

@@ -40,7 +40,7 @@ namespace ODataProvider
 				string rel = this.ReadXmlValue("rel");
 				string href = this.ReadXmlValue("href");
 
-				if (!StringHelper.GD(rel) && rel.Equals("next") && !StringHelper.GD(href))
+				if (!StringHelper.IsNullOrEmpty(rel) && rel.Equals("next") && !StringHelper.IsNullOrEmpty(href))
 				{
 					if (this.inRepeatGroup == true)
 						nextPageLinks.vQ(nextPageLinks.X() > 0 ? "|" : "rabbithole=").vQ(href);
@@ -50,7 +50,7 @@ namespace ODataProvider
 			}
 
 			string tmpsn = this.ReadXmlValue("null");
-			if ((!StringHelper.GD(tmpsn) && tmpsn.Equals("true")))
+			if ((!StringHelper.IsNullOrEmpty(tmpsn) && tmpsn.Equals("true")))
 			{
 				nullAfterLastNextLink = true;
 			}

@@ -48,7 +48,7 @@ namespace ODataProvider
                 // BuildCondition returns null for conditions it cannot express, so a wholly
                 // unsupported WHERE leaves whereXml empty instead of producing an empty Where
                 // element.
-                if (!StringHelper.GD(where))
+                if (!StringHelper.IsNullOrEmpty(where))
                 {
                     whereXml = StringHelper.Format("<Where>{0}</Where>", new string[] { where });
                 }
@@ -81,7 +81,7 @@ namespace ODataProvider
                     // If every ORDER BY item was skipped, ID ordering is used only when defaults
                     // are requested; with no ORDER BY clause at all, orderXml stays empty even
                     // with defaults.
-                    if (!StringHelper.GD(orderXml))
+                    if (!StringHelper.IsNullOrEmpty(orderXml))
                     {
                         orderXml = "<OrderBy>" + orderXml + "</OrderBy>";
                     }
@@ -182,7 +182,7 @@ namespace ODataProvider
                     return null;
                 default:
                     string customOperator = criteria.GetCustomOp();
-                    if (!StringHelper.GD(customOperator) && TextHelper.EqualsIgnoreCase(customOperator, "BEGINSWITH"))
+                    if (!StringHelper.IsNullOrEmpty(customOperator) && TextHelper.EqualsIgnoreCase(customOperator, "BEGINSWITH"))
                     {
                         return "BeginsWith";
                     }
@@ -395,7 +395,7 @@ namespace ODataProvider
                 ColumnInfo info = columns.h(columnName);
                 columnName = StringHelper.IfEmpty(info.GetExtraInfo("internalcolumnname"), columnName);
                 string dataType = info.GetExtraInfo("other:datasourcedatatype");
-                string valueType = StringHelper.GD(dataType) ? "text" : dataType.ToLower();
+                string valueType = StringHelper.IsNullOrEmpty(dataType) ? "text" : dataType.ToLower();
 
                 ComparisonType comparison = criteria.GetOperator();
                 ValueList<string> values = new ValueList<string>();

@@ -20,7 +20,7 @@ var localFile=args.GetVariable("localFile");
 var location=SharePointConnectionBuilder.CreateItemLocation(args.GetVariable("siteURL"),args.GetVariable("library"),args.GetVariable("remotefile"));
 try {
 // A local file is uploaded only when a path is given; without one, just the check-in is sent.
-if(!StringHelper.GD(localFile))batch.N(localFile);
+if(!StringHelper.IsNullOrEmpty(localFile))batch.N(localFile);
 batch.Js(location.q);
 batch.s(location.I);
 // The check-in comes last, after the file and location are set, and carries the comment.

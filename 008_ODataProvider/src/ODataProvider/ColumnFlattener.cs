@@ -188,11 +188,11 @@ namespace ODataProvider
 			else
 			{
 				index = -1;
-				if (StringHelper.GD(name))
+				if (StringHelper.IsNullOrEmpty(name))
 				{
 					name = StringHelper.bq(NormalizePath(key));
 				}
-				if (!StringHelper.GD(prefix))
+				if (!StringHelper.IsNullOrEmpty(prefix))
 				{
 					name = prefix + name;
 				}

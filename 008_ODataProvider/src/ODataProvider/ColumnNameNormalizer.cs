@@ -263,7 +263,7 @@ namespace ODataProvider
         //     The resolved column name.
         private static string ResolveConflict(StringDictionary<string, string> cache, SqlTable table, string normalized, int maximumLength)
         {
-            var isEmpty = StringHelper.GD(normalized);
+            var isEmpty = StringHelper.IsNullOrEmpty(normalized);
             if (isEmpty)
             {
                 return null;

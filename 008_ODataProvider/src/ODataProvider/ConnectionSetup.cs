@@ -16,25 +16,25 @@ namespace ODataProvider {
       bool hasPassword = false;
       bool hasAccessToken = false;
       string authScheme = "";
-      if (!StringHelper.GD(conn.GetConnectionProperty("url"))) {
+      if (!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("url"))) {
         properties.AI("siteurl", conn.GetConnectionProperty("url"));
       }
       // stsurl and user are copied only if the request does not already hold them, so values
       // supplied with the request win over connection settings.
-      if (StringHelper.GD(properties.GetValue("stsurl")) && !StringHelper.GD(conn.GetConnectionProperty("stsurl"))) {
+      if (StringHelper.IsNullOrEmpty(properties.GetValue("stsurl")) && !StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("stsurl"))) {
         properties.AI("stsurl", conn.GetConnectionProperty("stsurl"));
       }
-      if (StringHelper.GD(properties.GetValue("user")) && !StringHelper.GD(conn.GetConnectionProperty("user"))) {
+      if (StringHelper.IsNullOrEmpty(properties.GetValue("user")) && !StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("user"))) {
         properties.AI("user", conn.GetConnectionProperty("user"));
       }
-      if (!StringHelper.GD(conn.GetConnectionProperty("ssodomain"))) {
+      if (!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("ssodomain"))) {
         properties.AI("ssodomain", conn.GetConnectionProperty("ssodomain"));
       }
-      if (!StringHelper.GD(conn.GetConnectionProperty("usesso"))) {
+      if (!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("usesso"))) {
         properties.AI("usesso", conn.GetConnectionProperty("usesso"));
         useSso = StringHelper.ToBool(conn.GetConnectionProperty("usesso"), false);
       }
-      if (!StringHelper.GD(conn.GetConnectionProperty("authscheme"))) {
+      if (!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("authscheme"))) {
         authScheme = conn.GetConnectionProperty("authscheme").ToUpper();
 	    // KERBEROSDELEGATION is passed on as PROPRIETARY. The SSO check below therefore sees
 	    // PROPRIETARY and rejects it.
@@ -50,68 +50,68 @@ namespace ODataProvider {
       }
       // A password already in the request takes precedence; the connection password is used only
       // as a fallback.
-      if (!StringHelper.GD(properties.GetValue("password"))) {
+      if (!StringHelper.IsNullOrEmpty(properties.GetValue("password"))) {
         hasPassword = true;
       } else {
-        if (!StringHelper.GD(conn.GetConnectionProperty("password"))) {
+        if (!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("password"))) {
           properties.AI("password", conn.GetConnectionProperty("password"));
           hasPassword = true;
         }
       }
-      if (!StringHelper.GD(conn.GetConnectionProperty("authcookie"))) {
+      if (!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("authcookie"))) {
         // An auth cookie or access token forces the scheme to NONE and overrides any scheme set
         // above. The online-edition branch below can still replace it with BASIC when no scheme
         // property was given.
         properties.AI("authscheme", "NONE");
 		    properties.AI("cookies", conn.GetConnectionProperty("authcookie"));
       }
-      if (!StringHelper.GD(conn.GetConnectionProperty("accesstoken"))) {
+      if (!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("accesstoken"))) {
         properties.AI("authscheme", "NONE");
 		    properties.AI("accesstoken", conn.GetConnectionProperty("accesstoken"));
         hasAccessToken = true;
       }
-      if (!StringHelper.GD(conn.GetConnectionProperty("kerberostoken"))) {
+      if (!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("kerberostoken"))) {
         properties.AI("kerberostoken", conn.GetConnectionProperty("kerberostoken"));
       }
-      if (!StringHelper.GD(conn.GetConnectionProperty("kerberosspn"))) {
+      if (!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("kerberosspn"))) {
         properties.AI("kerberosspn", conn.GetConnectionProperty("kerberosspn"));
       }
-      if (!StringHelper.GD(conn.GetConnectionProperty("accesstoken"))) {
+      if (!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("accesstoken"))) {
         properties.AI("accesstoken", conn.GetConnectionProperty("accesstoken"));
       }
-      if (!StringHelper.GD(conn.GetConnectionProperty("oauthclientid"))) {
+      if (!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("oauthclientid"))) {
         properties.AI("client_id", conn.GetConnectionProperty("oauthclientid"));
       }
-      if (!StringHelper.GD(conn.GetConnectionProperty("oauthclientsecret"))) {
+      if (!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("oauthclientsecret"))) {
         properties.AI("client_secret", conn.GetConnectionProperty("oauthclientsecret"));
       }
-      if (!StringHelper.GD(conn.GetConnectionProperty("callbackurl"))) {
+      if (!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("callbackurl"))) {
         properties.AI("callbackurl", conn.GetConnectionProperty("callbackurl"));
       }
       // An empty folder option defaults to RecursiveAll.
-      if (StringHelper.GD(conn.GetConnectionProperty("folderoption"))) {
+      if (StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("folderoption"))) {
         properties.AI("folderoption", "RecursiveAll");
       } else {
         properties.AI("folderoption", conn.GetConnectionProperty("folderoption"));
       }
-      if (!StringHelper.GD(conn.GetConnectionProperty("usesystemsspi"))) {
+      if (!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("usesystemsspi"))) {
         properties.AI("usesystemsspi", conn.GetConnectionProperty("usesystemsspi"));
       }
-      if (!StringHelper.GD(conn.GetConnectionProperty("usedisplaynames"))) {
+      if (!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("usedisplaynames"))) {
         properties.AI("usedisplaynames", conn.GetConnectionProperty("usedisplaynames"));
       }
-      if (!StringHelper.GD(conn.GetConnectionProperty("createmultilookupidcolumns"))) {
+      if (!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("createmultilookupidcolumns"))) {
         properties.AI("createmultilookupidcolumns", conn.GetConnectionProperty("createmultilookupidcolumns"));
       }
-      if (!StringHelper.GD(conn.GetConnectionProperty("_subsite"))) {
+      if (!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("_subsite"))) {
         properties.AI("_subsite", conn.GetConnectionProperty("_subsite"));
       }
       ColumnProvider.c(properties, conn);
       string userConnection = conn.GetConnectionProperty("_userconnection");
-      if (!StringHelper.GD(userConnection)) {
+      if (!StringHelper.IsNullOrEmpty(userConnection)) {
         properties.AI("ConnectionId", userConnection);
       }
-      if (!StringHelper.GD(conn.GetConnectionProperty("sharepointedition"))) {
+      if (!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("sharepointedition"))) {
         // Lower-casing and removing spaces lets "SharePoint Online", "sharepointonline" and
         // "online" all match below.
         string edition = conn.GetConnectionProperty("sharepointedition").ToLower();
@@ -120,15 +120,15 @@ namespace ODataProvider {
         if (edition.Equals("sharepointonline") || edition.Equals("online")) {
           // This tests the raw property value, not the upper-cased authScheme computed above. An
           // unset scheme falls back to BASIC here.
-          if (StringHelper.GD(conn.GetConnectionProperty("authscheme")) || conn.GetConnectionProperty("authscheme").Equals("NTLM")) {
+          if (StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("authscheme")) || conn.GetConnectionProperty("authscheme").Equals("NTLM")) {
             properties.AI("authscheme", "BASIC");
           }
           // An explicit access token or auth cookie skips both the credential check and the cookie
           // sign-in.
-          if (!hasAccessToken && StringHelper.GD(conn.GetConnectionProperty("authcookie"))) {
+          if (!hasAccessToken && StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("authcookie"))) {
             // Without SSO, a user and a password are both required; a password alone or a user
             // alone raises the error.
-            if (!useSso && !(!StringHelper.GD(conn.GetConnectionProperty("user")) && hasPassword)) {
+            if (!useSso && !(!StringHelper.IsNullOrEmpty(conn.GetConnectionProperty("user")) && hasPassword)) {
               throw ErrorMessages.CreateError("SharePoint Exception", "You must either set an auth cookie or specify a username and password to connect to SharePoint Online.", new object[0]);
             }
             // Sign-in runs only when the persisted cookie is near or past expiry. Otherwise the
@@ -175,7 +175,7 @@ namespace ODataProvider {
       SharePointConnection2 connection = (SharePointConnection2)args.GetContextProperty("connection");
       // With no stored expiry the state stays "old", so the first connection always signs in.
       string state = "old";
-      if (!StringHelper.GD(connection.GetConnectionProperty("_persist_expires"))) {
+      if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("_persist_expires"))) {
         // A non-numeric stored value makes long.Parse throw here, before any state is returned.
         long expires = long.Parse(connection.GetConnectionProperty("_persist_expires"));
         // Minutes elapsed since 1970-01-01 in UTC. The stored expiry is compared in the same unit,
@@ -354,21 +354,21 @@ namespace ODataProvider {
         operation = "update";
         // continueonerror is taken from the handler's request, so the handler must be the
         // operation type matching operationName, or the cast throws.
-        if (!StringHelper.GD(((ListUpdateOperation)handler).RequestData.GetValue("continueonerror"))) {
+        if (!StringHelper.IsNullOrEmpty(((ListUpdateOperation)handler).RequestData.GetValue("continueonerror"))) {
           this.RequestData.AI("continueonerror", ((ListUpdateOperation)handler).RequestData.GetValue("continueonerror"));
         }
         sqlQueryStatement = this.Query.GetUpdate().GetSelect();
       } else {
         if (operationName.Equals("spsDelete")) {
           operation = "delete";
-          if (!StringHelper.GD(((DeleteListItemOperation)handler).RequestData.GetValue("continueonerror"))) {
+          if (!StringHelper.IsNullOrEmpty(((DeleteListItemOperation)handler).RequestData.GetValue("continueonerror"))) {
             this.RequestData.AI("continueonerror", ((DeleteListItemOperation)handler).RequestData.GetValue("continueonerror"));
           }
           sqlQueryStatement = this.Query.GetDelete().GetSelect();
         } else {
           if (operationName.Equals("spsInsert")) {
             operation = "insert";
-            if (!StringHelper.GD(((InsertListItemOperation)handler).RequestData.GetValue("continueonerror"))) {
+            if (!StringHelper.IsNullOrEmpty(((InsertListItemOperation)handler).RequestData.GetValue("continueonerror"))) {
               this.RequestData.AI("continueonerror", ((InsertListItemOperation)handler).RequestData.GetValue("continueonerror"));
             }
             sqlQueryStatement = this.Query.GetInsert().GetSelect();
@@ -563,7 +563,7 @@ namespace ODataProvider {
     /// </summary>
     protected internal string TrimLookupValue(string value) {
       string result;
-      if (StringHelper.GD(value)) {
+      if (StringHelper.IsNullOrEmpty(value)) {
         result = value;
       } else {
         int num = value.IndexOf(";#");
@@ -594,7 +594,7 @@ namespace ODataProvider {
     /// </summary>
     protected internal static string GetParentPath(string path) {
       string result;
-      if (!StringHelper.GD(path) && path.Contains("/")) {
+      if (!StringHelper.IsNullOrEmpty(path) && path.Contains("/")) {
         result = TextHelper.Substring(path, 0, path.LastIndexOf("/"));
       } else {
         result = "";
@@ -639,7 +639,7 @@ namespace ODataProvider {
     /// </summary>
     protected internal static string[] SplitValues(CommandArguments args, string value) {
       string[] array;
-      if (StringHelper.GD(value)) {
+      if (StringHelper.IsNullOrEmpty(value)) {
         array = new string[0];
       } else {
         if (!StringHelper.ToUpperCase(value).StartsWith("<VALUES>")) {
@@ -729,13 +729,13 @@ namespace ODataProvider {
         description = "The SAP table " + tableName;
       }
       string schemaFile = "";
-      bool hasSchemaDirectory = !StringHelper.GD(args.GetVariable("schemadirectory"));
+      bool hasSchemaDirectory = !StringHelper.IsNullOrEmpty(args.GetVariable("schemadirectory"));
       if (hasSchemaDirectory) {
         schemaFile = args.GetVariable("schemadirectory");
       } else {
         schemaFile = connection.GetLocation();
       }
-      bool noLocation = StringHelper.GD(schemaFile);
+      bool noLocation = StringHelper.IsNullOrEmpty(schemaFile);
       if (noLocation) {
         throw ErrorMessages.CreateError("SharePoint Exception", "You must specify the Location connection string property or specify the Schema Directory where the schema file will be written.", new object[0]);
       }

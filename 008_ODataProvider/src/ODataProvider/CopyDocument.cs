@@ -29,7 +29,7 @@ namespace ODataProvider
                 var file_name = args.GetVariable("documentname");
                 // If newdocumentname is empty by StringHelper.GD, the copy keeps the source
                 // document's name.
-                var new_file_name = StringHelper.GD(args.GetVariable("newdocumentname")) ? file_name : args.GetVariable("newdocumentname");
+                var new_file_name = StringHelper.IsNullOrEmpty(args.GetVariable("newdocumentname")) ? file_name : args.GetVariable("newdocumentname");
 
                 var source = SharePointConnectionBuilder.CreateItemLocation(siteUrl, args.GetVariable("library"), file_name);
                 var target = SharePointConnectionBuilder.CreateItemLocation(siteUrl, args.GetVariable("newlibrary"), new_file_name);
@@ -84,7 +84,7 @@ namespace ODataProvider
 
                 // Both checks must pass: ReturnID must be non-empty and must equal "true" by
                 // StringHelper.EqualsIgnoreCase. Otherwise no item fields or ID are returned.
-                if (!StringHelper.GD(args.GetVariable("ReturnID")) && StringHelper.EqualsIgnoreCase(args.GetVariable("ReturnID"), "true"))
+                if (!StringHelper.IsNullOrEmpty(args.GetVariable("ReturnID")) && StringHelper.EqualsIgnoreCase(args.GetVariable("ReturnID"), "true"))
                 {
                     BuilderState parser = SharePointConnectionBuilder.RunRequest(context, batch.JP("TransferredData"));
                     string[] dataKeys = parser.GetNames();

@@ -21,45 +21,45 @@ writer.u(listName,args.GetVariable("description"),BooleanParser.ParseLong(ShareP
 SharePointConnectionBuilder.LogDiagnosticsGc(args, writer);
 // Each property is sent only when its input is non-empty, so unset inputs keep the server defaults
 // for the new list.
-if(!StringHelper.GD(args.GetVariable("allowmultiresponses"))){
+if(!StringHelper.IsNullOrEmpty(args.GetVariable("allowmultiresponses"))){
 // Each update is logged right after it is sent, so the log shows how far the sequence got if a
 // later property fails.
 writer.m(listName,"AllowMultiResponses",args.GetVariable("allowmultiresponses"));
 SharePointConnectionBuilder.LogDiagnosticsGc(args, writer);
 }
-if(!StringHelper.GD(args.GetVariable("direction"))){
+if(!StringHelper.IsNullOrEmpty(args.GetVariable("direction"))){
 writer.m(listName,"Direction",args.GetVariable("direction"));
 SharePointConnectionBuilder.LogDiagnosticsGc(args, writer);
 }
-if(!StringHelper.GD(args.GetVariable("enableassignedtoemail"))){
+if(!StringHelper.IsNullOrEmpty(args.GetVariable("enableassignedtoemail"))){
 writer.m(listName,"EnableAssignedToEmail",args.GetVariable("enableassignedtoemail"));
 SharePointConnectionBuilder.LogDiagnosticsGc(args, writer);
 }
-if(!StringHelper.GD(args.GetVariable("enableattachments"))){
+if(!StringHelper.IsNullOrEmpty(args.GetVariable("enableattachments"))){
 writer.m(listName,"EnableAttachments",args.GetVariable("enableattachments"));
 SharePointConnectionBuilder.LogDiagnosticsGc(args, writer);
 }
-if(!StringHelper.GD(args.GetVariable("enablemoderation"))){
+if(!StringHelper.IsNullOrEmpty(args.GetVariable("enablemoderation"))){
 writer.m(listName,"EnableModeration",args.GetVariable("enablemoderation"));
 SharePointConnectionBuilder.LogDiagnosticsGc(args, writer);
 }
-if(!StringHelper.GD(args.GetVariable("enableversioning"))){
+if(!StringHelper.IsNullOrEmpty(args.GetVariable("enableversioning"))){
 writer.m(listName,"EnableVersioning",args.GetVariable("enableversioning"));
 SharePointConnectionBuilder.LogDiagnosticsGc(args, writer);
 }
-if(!StringHelper.GD(args.GetVariable("hidden"))){
+if(!StringHelper.IsNullOrEmpty(args.GetVariable("hidden"))){
 writer.m(listName,"Hidden",args.GetVariable("hidden"));
 SharePointConnectionBuilder.LogDiagnosticsGc(args, writer);
 }
-if(!StringHelper.GD(args.GetVariable("multipledatalist"))){
+if(!StringHelper.IsNullOrEmpty(args.GetVariable("multipledatalist"))){
 writer.m(listName,"MultipleDataList",args.GetVariable("multipledatalist"));
 SharePointConnectionBuilder.LogDiagnosticsGc(args, writer);
 }
-if(!StringHelper.GD(args.GetVariable("ordered"))){
+if(!StringHelper.IsNullOrEmpty(args.GetVariable("ordered"))){
 writer.m(listName,"Ordered",args.GetVariable("ordered"));
 SharePointConnectionBuilder.LogDiagnosticsGc(args, writer);
 }
-if(!StringHelper.GD(args.GetVariable("showuser"))){
+if(!StringHelper.IsNullOrEmpty(args.GetVariable("showuser"))){
 writer.m(listName,"ShowUser",args.GetVariable("showuser"));
 SharePointConnectionBuilder.LogDiagnosticsGc(args, writer);
 }

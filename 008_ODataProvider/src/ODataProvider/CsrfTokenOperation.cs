@@ -7,13 +7,13 @@ internal class CsrfTokenOperation : ODataRequestBuilder, ConnectionCommandBase, 
     string token = "";
     string cookies = "";
     string url = args.GetVariable("url");
-    string tokenHeader = StringHelper.GD(args.GetVariable("tokenheader")) ? "X-CSRF-Token" : args.GetVariable("tokenheader");
+    string tokenHeader = StringHelper.IsNullOrEmpty(args.GetVariable("tokenheader")) ? "X-CSRF-Token" : args.GetVariable("tokenheader");
    
      ((ArgumentWrapper) args.GetVariables()).s(true);
      SharePointConnection2 connection = (SharePointConnection2) args.GetContextProperty("connection");
      Initialize(args);
     
-    if(StringHelper.GD(url)) {
+    if(StringHelper.IsNullOrEmpty(url)) {
       url = connection.GetConnectionProperty("url");
     }
 
@@ -53,7 +53,7 @@ internal class CsrfTokenOperation : ODataRequestBuilder, ConnectionCommandBase, 
         cookieValue = TextHelper.Substring(cookieValue, 0, end);
       }
 
-      if (!StringHelper.GD(cookies)) {
+      if (!StringHelper.IsNullOrEmpty(cookies)) {
         cookies += "; ";
       }
 
@@ -62,7 +62,7 @@ internal class CsrfTokenOperation : ODataRequestBuilder, ConnectionCommandBase, 
     
     ColumnProvider.m(cookies, RequestData);
 
-    if (!StringHelper.GD(tokenHeaderLine) || !StringHelper.GD(cookies)) {
+    if (!StringHelper.IsNullOrEmpty(tokenHeaderLine) || !StringHelper.IsNullOrEmpty(cookies)) {
       args.SetProperty("success", "True");
       args.SetProperty("", tokenHeaderLine);
       args.SetProperty("", cookies);

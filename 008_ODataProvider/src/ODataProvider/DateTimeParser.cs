@@ -48,7 +48,7 @@ namespace ODataProvider
 		public string k(string format, bool utc, CultureInfo culture, string customFormat)
 		{
 			DateTime written = utc ? this.value.ToUniversalTime() : this.value;
-			return written.ToString(StringHelper.GD(customFormat) ? format : customFormat, culture);
+			return written.ToString(StringHelper.IsNullOrEmpty(customFormat) ? format : customFormat, culture);
 		}
 
 		/// <summary>The value in the format, in UTC when asked.</summary>

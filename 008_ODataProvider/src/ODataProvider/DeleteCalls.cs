@@ -37,7 +37,7 @@ namespace ODataProvider
 		protected static string Required(CommandArguments args, string name)
 		{
 			string value = args.GetVariable(name);
-			if (StringHelper.GD(value))
+			if (StringHelper.IsNullOrEmpty(value))
 			{
 				throw ErrorMessages.CreateError("SharePoint Exception", "The " + name + " input must be specified.", new object[0]);
 			}
@@ -145,11 +145,11 @@ namespace ODataProvider
 			SharePointConnectionBuilder.WriteOptionsPublic(args, client);
 			client.X(location.I);
 			client.V();
-			client.c(0, StringHelper.GD(location.a) ? 1 : 2);
+			client.c(0, StringHelper.IsNullOrEmpty(location.a) ? 1 : 2);
 			client.m(0, 0);
 			client.e(0, "ID");
 			client.i(0, Required(args, "itemid"));
-			if (!StringHelper.GD(location.a))
+			if (!StringHelper.IsNullOrEmpty(location.a))
 			{
 				client.m(0, 1);
 				client.e(0, "FileRef");

@@ -28,7 +28,7 @@ namespace ODataProvider {
                 keyUrl = this.BuildKeyPredicate((StringDictionary<string, ColumnMetadata>)(null), table, this.GetODataVersionNumber(), false, this.RequestData, "");
                 // An explicit EntityId wins over the key predicate built from the table's key
                 // columns.
-                this.RequestData.AI("id", StringHelper.GD(this.EntityId) ? keyUrl : this.EntityId);
+                this.RequestData.AI("id", StringHelper.IsNullOrEmpty(this.EntityId) ? keyUrl : this.EntityId);
                 this.AddODataVersionHeader(this.RequestData);
                 this.AddFormatHeader(this.RequestData, table);
                 try {
@@ -51,7 +51,7 @@ namespace ODataProvider {
             } else {
                 // When an HTTP test file is configured, the batch and changeset ids are the fixed
                 // text "guid" so the request body is the same on every run.
-                bool testMode = !StringHelper.GD(this.Connection.GetConnectionProperty("HTTPTestFile"));
+                bool testMode = !StringHelper.IsNullOrEmpty(this.Connection.GetConnectionProperty("HTTPTestFile"));
                 string batchId = testMode ? "guid" : System.Guid.NewGuid().ToString();
                 CamlStringBuilder body = new CamlStringBuilder();
                 body.vQ("--batch_" + batchId + "\r\n");
@@ -100,7 +100,7 @@ namespace ODataProvider {
                 try {
                     // With no source table name, rows stays null and the Length check below
                     // throws.
-                    rows = StringHelper.GD(sourceTable) ? null : connectionInfo.i(sourceTable);
+                    rows = StringHelper.IsNullOrEmpty(sourceTable) ? null : connectionInfo.i(sourceTable);
                 } catch (Exception ex) {
                     throw new ClientException(ErrorFormatter.GetMessage(ex));
                 }
@@ -131,7 +131,7 @@ namespace ODataProvider {
                         if (flag) {
                             // Without a stored etag the part sends "If-Match: *", which matches
                             // any version of the record.
-                            body.vQ(!StringHelper.GD(etag) ? "If-Match: " + etag + "\r\n" : "If-Match: *\r\n");
+                            body.vQ(!StringHelper.IsNullOrEmpty(etag) ? "If-Match: " + etag + "\r\n" : "If-Match: *\r\n");
                         }
 
                         // The key values kept here, at the same index as the part, are copied into
@@ -207,11 +207,11 @@ namespace ODataProvider {
                     string errorMessage = row.GetValue("error_message");
                     resultRow.AI("ErrorMessage", errorMessage);
                     // A row counts as successful only when its response carries no error message.
-                    resultRow.AI("Success", StringHelper.GD(errorMessage) ? "True" : "False");
+                    resultRow.AI("Success", StringHelper.IsNullOrEmpty(errorMessage) ? "True" : "False");
 
                     index = 0;
                     while (index < resultFields.Length) {
-                        flag = StringHelper.GD(resultFields[index]);
+                        flag = StringHelper.IsNullOrEmpty(resultFields[index]);
                         if (!flag) {
                             resultRow.AI(resultFields[index], (string)values.r(resultFields[index]));
                         }

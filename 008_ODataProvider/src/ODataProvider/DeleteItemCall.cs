@@ -20,7 +20,7 @@ namespace ODataProvider
 				StringHelper.ApplyCertificateFilter(args, null);
 				request.Pe("UsePlatformHTTPClient=true");
 			}
-			if (StringHelper.GD(args.GetVariable("itemid")))
+			if (StringHelper.IsNullOrEmpty(args.GetVariable("itemid")))
 			{
 				throw ErrorMessages.CreateError("SharePoint Exception", "The ID of the item to delete must be specified.", new object[0]);
 			}
@@ -28,7 +28,7 @@ namespace ODataProvider
 			{
 				request.X(args.GetVariable("list"));
 				request.V();
-				bool hasFileRef = !StringHelper.GD(args.GetVariable("fileref"));
+				bool hasFileRef = !StringHelper.IsNullOrEmpty(args.GetVariable("fileref"));
 				request.c(0, hasFileRef ? 2 : 1);
 				request.m(0, 0);
 				request.e(0, "ID");

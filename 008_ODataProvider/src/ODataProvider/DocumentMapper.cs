@@ -17,7 +17,7 @@ ItemCollection<string> ac = new ItemCollection<string>();
 bool ar;
 try {
 // An empty body or null content type skips parsing, so the default message n is returned.
-ar = StringHelper.GD(d) || g == null;
+ar = StringHelper.IsNullOrEmpty(d) || g == null;
 if(!ar){
 	// The content type is lowercased so that "JSON" and "xml" match in any case.
 	g = g.ToLower();
@@ -58,7 +58,7 @@ if(!ar){
 				if(ar){
 					ad.Y(ah);
 					string ag = ad.b() == JsonValueType.Null ? null : StringHelper.DecodeXmlReferences(ad.x(), true);
-					ar = StringHelper.GD(ag);
+					ar = StringHelper.IsNullOrEmpty(ag);
 					if(!ar){
 						ar = aa.X() > 0;
 						if(ar){
@@ -81,7 +81,7 @@ if(!ar){
 				if(ar){
 					ad.Y(aj);
 					string ag = StringHelper.DecodeXmlReferences(ad.x(), true);
-					ar = StringHelper.GD(ag) || ac.Contains(ag);
+					ar = StringHelper.IsNullOrEmpty(ag) || ac.Contains(ag);
 					if(!ar){
 						// Each message ends with a period and a space, so "Denied" becomes
 						// "Denied. " and "Denied." becomes "Denied. ".
@@ -148,7 +148,7 @@ if(!ar){
 							else{
 								ag = StringHelper.DecodeXmlEntities(ak.GetStringJq());
 							}
-							ar = StringHelper.GD(ag);
+							ar = StringHelper.IsNullOrEmpty(ag);
 							if(!ar){
 								ar = aa.X() > 0;
 								if(ar){
@@ -186,7 +186,7 @@ if(!ar){
 							else{
 								ag = StringHelper.DecodeXmlEntities(ak.GetStringJq());
 							}
-							ar = StringHelper.GD(ag) || ac.Contains(ag);
+							ar = StringHelper.IsNullOrEmpty(ag) || ac.Contains(ag);
 							if(!ar){
 								aa.vQ(ag + (ag.EndsWith(".") ? " " : ". "));
 								ac.Add(ag);
@@ -256,7 +256,7 @@ private EventQueue ExpandPaths(EventQueue d, string g){
 			string x = GetLocalNameAt(v);
 			string aa = GetNamespaceAt(v);
 			string ab = GetPrefixAt(v);
-			ag = StringHelper.GD(x) || !StringHelper.GD(aa);
+			ag = StringHelper.IsNullOrEmpty(x) || !StringHelper.IsNullOrEmpty(aa);
 			if(!ag){
 				// Children with a local name but no namespace get a synthetic namespace so that
 				// their prefixed names can be matched.
@@ -295,7 +295,7 @@ private EventQueue ExpandPaths(EventQueue d, string g){
 				string ab = GetPrefixAt(v);
 				string x = GetLocalNameAt(v);
 				string aa = GetNamespaceAt(v);
-				ag = k || StringHelper.GD(x) || !aa.Equals(customNamespaceBase + x);
+				ag = k || StringHelper.IsNullOrEmpty(x) || !aa.Equals(customNamespaceBase + x);
 				if(!ag){
 					ab = TextHelper.Substring(ab, ab.IndexOf(':') + 1);
 				}
@@ -356,12 +356,12 @@ public EventQueue ResolveChildPaths(string d, string g){
 			for(int ac = 0; ac < ab; ac++){
 				string ad = GetLocalNameAt(ac);
 				string ae = GetNamespaceAt(ac);
-				aj = StringHelper.GD(ad) || !StringHelper.GD(ae);
+				aj = StringHelper.IsNullOrEmpty(ad) || !StringHelper.IsNullOrEmpty(ae);
 				if(!aj){
 					SetConfig("CustomNamespace=" + ad + ":" + customNamespaceBase + ad);
 				}
 				string af = GetPrefixAt(ac);
-				aj = StringHelper.GD(g) || TextHelper.EqualsIgnoreCase(g, af);
+				aj = StringHelper.IsNullOrEmpty(g) || TextHelper.EqualsIgnoreCase(g, af);
 				if(!aj){
 					continue;
 				}
@@ -493,7 +493,7 @@ public EventQueue ReadRecords(string d){
 					}
 				}
 				else{
-					ag = StringHelper.GD(ReadValue());
+					ag = StringHelper.IsNullOrEmpty(ReadValue());
 					if(!ag){
 						q.s(GetCurrentName(), ReadValue());
 					}
@@ -517,7 +517,7 @@ public EventQueue ReadRecords(string d){
 /// </summary>
 private void CollectValues(EventQueue d, string g, string[] k, NameValueStore n){
 	string p = "";
-	bool ab = StringHelper.GD(g);
+	bool ab = StringHelper.IsNullOrEmpty(g);
 	if(!ab){
 		p = g + "_";
 	}
@@ -605,7 +605,7 @@ private bool AddAttributeValues(string d, string g, bool k, int n, NameValueStor
 			av = k || DataSource == null;
 			if(!av){
 				ac = this.MapAttributeName(DataSource, ac);
-				av = StringHelper.GD(DataSource.GetVariableAt("attrname", n));
+				av = StringHelper.IsNullOrEmpty(DataSource.GetVariableAt("attrname", n));
 				if(!av){
 					ac = DataSource.GetVariableAt("attrname", n);
 				}
@@ -688,7 +688,7 @@ private bool AddAttributeValues(string d, string g, bool k, int n, NameValueStor
 				ap = true;
 			}
 			string @as = DataSource.GetVariableAt("attrname", n);
-			av = StringHelper.GD(@as);
+			av = StringHelper.IsNullOrEmpty(@as);
 			if(!av){
 				aq = @as;
 				ap = true;

@@ -51,7 +51,7 @@ namespace ODataProvider
             }
             i = a.GetVariable("File");
             j = a.GetVariable("FileContent");
-            s = !StringHelper.GD(j) || !StringHelper.GD(i);
+            s = !StringHelper.IsNullOrEmpty(j) || !StringHelper.IsNullOrEmpty(i);
             if (!s)
             {
                 throw new CompileException("500", "One of File or FileContent must be specified.");
@@ -63,7 +63,7 @@ namespace ODataProvider
             d.AI("Name", a.GetVariable("Name"));
             d.AI("operationname", "spsUploadDocument");
             ((BusItemCaller)(object)a).CallWithCallback(new OperationExecutor(), d, this);
-            s = !StringHelper.GD(itemId) && e != 0;
+            s = !StringHelper.IsNullOrEmpty(itemId) && e != 0;
             if (s)
             {
                 s = e == g;

@@ -26,7 +26,7 @@ namespace ODataProvider
             DocumentLocation location = SharePointConnectionBuilder.CreateItemLocation(args.GetVariable("siteurl"), args.GetVariable("library"), args.GetVariable("remotefile"));
             // A missing remote file is rejected before the request, so no empty path reaches the
             // server.
-            if (StringHelper.GD(location.a))
+            if (StringHelper.IsNullOrEmpty(location.a))
             {
                 throw ErrorMessages.CreateError("SharePoint Exception", "The remote file must be specified.", new object[0]);
             }

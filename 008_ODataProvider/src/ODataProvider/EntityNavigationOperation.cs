@@ -13,7 +13,7 @@ internal class EntityNavigationOperation : ODataRequestBuilder, ConnectionComman
     EvdeFen.Sql.ColumnInfo[] columns = ColumnProvider.O(Connection, fromTable);
     string keyType = "";
     string tableUrl;
-    if(StringHelper.GD(ServiceUrl)) {
+    if(StringHelper.IsNullOrEmpty(ServiceUrl)) {
       ServiceUrl = RequestData.GetValue("url");
     }
 

@@ -24,7 +24,7 @@ namespace ODataProvider {
 
         // With no table name, every table and view is cached. A view with the same entity key as a
         // table is stored after it.
-        if (StringHelper.GD(tablenameStr)) {
+        if (StringHelper.IsNullOrEmpty(tablenameStr)) {
           EvdeFen.Sql.TableInfo[] tables = Connection.GetTables(null, null, null);
 
           foreach (EvdeFen.Sql.TableInfo table in tables) {

@@ -80,7 +80,7 @@ namespace ODataProvider {
       // language must not be null, since Equals is called on it.
       if (language.Equals(Localizer.C)) {
         string translated=translations.e(langSel);
-        if (!StringHelper.GD(translated)) {
+        if (!StringHelper.IsNullOrEmpty(translated)) {
           result=translated;
         }
       }

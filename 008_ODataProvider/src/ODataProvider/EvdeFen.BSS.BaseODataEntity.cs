@@ -75,7 +75,7 @@ namespace ODataProvider {
             byte[] keyPlaceholder = new byte[] { 0, 0, 0, 0, 0, 0, 0 };
             try {
                 byte[] certificateData = null;
-                if (!StringHelper.GD(certificate)){
+                if (!StringHelper.IsNullOrEmpty(certificate)){
                     certificateData = StringHelper.ToUtf8Bytes(certificate);
                 } else{
                     certificateData = CryptoHelper2.Decrypt(StringHelper.Wq(keyPlaceholder), encryptedCertificate);
@@ -193,7 +193,7 @@ namespace ODataProvider {
                         } else{
                             result = ExtractVerifier(request);
                         }
-                        if (!StringHelper.GD(result)){
+                        if (!StringHelper.IsNullOrEmpty(result)){
                             response = response+"Content-Length: "+this.successPage.Length+"\r\n\r\n";
                             response+=this.successPage;
                             hasResult = true;

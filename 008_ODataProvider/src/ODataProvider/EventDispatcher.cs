@@ -61,7 +61,7 @@ namespace ODataProvider {
 						// Failures of the error event itself, or of any event when no error event
 						// name is set, are dropped; this stops an error from queuing another error
 						// without end.
-						t = StringHelper.GD(ScriptHost.bya) || entry.EventName.ToLower().Equals(ScriptHost.bya.ToLower());
+						t = StringHelper.IsNullOrEmpty(ScriptHost.bya) || entry.EventName.ToLower().Equals(ScriptHost.bya.ToLower());
 						if (!t) {
 							PropertyBag error = new PropertyBag();
 							error.AU("message", "Exception caused when trying to execute the event " + entry.EventName + ".\n" + ErrorFormatter.GetMessage(e));

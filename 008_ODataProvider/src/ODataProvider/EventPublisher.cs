@@ -93,7 +93,7 @@ namespace ODataProvider {
 					bool skip;
 					// Same loop guard as the dispatcher: a failure while publishing the error
 					// event is not republished.
-					skip = StringHelper.GD(ScriptHost.bya) || eventName.ToLower().Equals(ScriptHost.bya.ToLower());
+					skip = StringHelper.IsNullOrEmpty(ScriptHost.bya) || eventName.ToLower().Equals(ScriptHost.bya.ToLower());
 					if (!skip) {
 						PropertyBag error = new PropertyBag();
 						error.AU("message", "Exception caused when trying to execute the event " + eventName + ".\n" + ErrorFormatter.GetMessage(ex));

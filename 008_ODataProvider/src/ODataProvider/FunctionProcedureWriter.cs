@@ -245,7 +245,7 @@ namespace ODataProvider
                 baseType = entity.Path;
                 properties = entity.Columns;
             }
-            if (!(ODataProvider.StringHelper.GD(baseType)))
+            if (!(ODataProvider.StringHelper.IsNullOrEmpty(baseType)))
             {
                 TableSchema baseEntity = ODataRequestBuilder.ResolveEntityDefinition(schema, baseType);
                 if (baseEntity != null)
@@ -269,7 +269,7 @@ namespace ODataProvider
             if (isInt32)
             {
                 string odataType = typeName;
-                if (!StringHelper.GD(schema.ServiceVersion) && odataType.StartsWith(schema.ServiceVersion))
+                if (!StringHelper.IsNullOrEmpty(schema.ServiceVersion) && odataType.StartsWith(schema.ServiceVersion))
                 {
                     odataType = odataType.Replace(schema.ServiceVersion, schema.Namespace);
                 }
@@ -392,7 +392,7 @@ namespace ODataProvider
 
             bool isCollection = false;
 
-            if (typeName.StartsWith("Collection(") && ODataProvider.StringHelper.GD(columnName))
+            if (typeName.StartsWith("Collection(") && ODataProvider.StringHelper.IsNullOrEmpty(columnName))
             {
                 typeName = ODataProvider.TextHelper.Substring(typeName, 11, typeName.Length - 1);
                 isCollection = true;
@@ -433,7 +433,7 @@ namespace ODataProvider
 
         private static void WriteComplexTypeColumns(ODataProvider.MetadataCache schema, ODataProvider.CommandArguments args, ODataProvider.TableSchema type, string procedureName, string prefix, bool isCollectionResult, bool isBound)
         {
-	        if (!ODataProvider.StringHelper.GD(type.Path)) // got to get the inherited properties
+	        if (!ODataProvider.StringHelper.IsNullOrEmpty(type.Path)) // got to get the inherited properties
 	        {
 		        TableSchema baseProperty = ODataProvider.ODataRequestBuilder.ResolveEntityDefinition(schema, type.Path);
 		        if (baseProperty != null)
@@ -443,14 +443,14 @@ namespace ODataProvider
 	        }
 	        foreach (SortInfo tNProp in type.Columns)
 	        {
-		        FunctionProcedureWriter.WriteResultColumn(args, schema, procedureName, tNProp.Name, (!ODataProvider.StringHelper.GD(prefix)?prefix + "." : "" ) + tNProp.SortKey, isCollectionResult, false);
+		        FunctionProcedureWriter.WriteResultColumn(args, schema, procedureName, tNProp.Name, (!ODataProvider.StringHelper.IsNullOrEmpty(prefix)?prefix + "." : "" ) + tNProp.SortKey, isCollectionResult, false);
             }
         }
 
         private static void WriteEntityTypeColumns(ODataProvider.MetadataCache schema, ODataProvider.CommandArguments args, ODataProvider.TableDefinition type, string procedureName, string prefix, bool isCollectionResult, bool isBound, bool isBoundResult)
         {
 	        // implement inheritance
-	        if (!ODataProvider.StringHelper.GD(type.Alias)) // got to get the inherited properties
+	        if (!ODataProvider.StringHelper.IsNullOrEmpty(type.Alias)) // got to get the inherited properties
             {
                 TableSchema baseProperty = ODataProvider.ODataRequestBuilder.ResolveEntityDefinition(schema, type.Alias);
                 if (baseProperty != null)
@@ -482,11 +482,11 @@ namespace ODataProvider
                 {
                     string collectionname = jprop.Name;
                     collectionname = ODataProvider.TextHelper.Substring(collectionname, 11, collectionname.Length - 1);
-                    ODataProvider.FunctionProcedureWriter.WriteResultColumn(args, schema, procedureName, collectionname, (!ODataProvider.StringHelper.GD(prefix) ? prefix + "." : "") + jprop.SortKey, isCollectionResult, false);
+                    ODataProvider.FunctionProcedureWriter.WriteResultColumn(args, schema, procedureName, collectionname, (!ODataProvider.StringHelper.IsNullOrEmpty(prefix) ? prefix + "." : "") + jprop.SortKey, isCollectionResult, false);
 	            }
 	            else
 	            {
-	                ODataProvider.FunctionProcedureWriter.WriteResultColumn(args, schema, procedureName, jprop.Name, ( !ODataProvider.StringHelper.GD(prefix)?prefix + "." : "" ) + jprop.SortKey, isCollectionResult, false);
+	                ODataProvider.FunctionProcedureWriter.WriteResultColumn(args, schema, procedureName, jprop.Name, ( !ODataProvider.StringHelper.IsNullOrEmpty(prefix)?prefix + "." : "" ) + jprop.SortKey, isCollectionResult, false);
 	            }
 	        }
         }
@@ -500,13 +500,13 @@ namespace ODataProvider
 	        if (parameterName != null && parameterName.IndexOf('.') > 0) {
 		        args.SetProperty("other:heirarchy", parameterName);
 	        }
-	        if (!ODataProvider.StringHelper.GD(associatedTable)) {
+	        if (!ODataProvider.StringHelper.IsNullOrEmpty(associatedTable)) {
 		        args.SetProperty("other:associatedtable", associatedTable);
 	        }
-	        if (!ODataProvider.StringHelper.GD(values)) {
+	        if (!ODataProvider.StringHelper.IsNullOrEmpty(values)) {
 		        args.SetProperty("other:values", values);
 	        }
-	        if (!ODataProvider.StringHelper.GD(odataParamName) && !procedureName.Equals(odataParamName) )
+	        if (!ODataProvider.StringHelper.IsNullOrEmpty(odataParamName) && !procedureName.Equals(odataParamName) )
 	        {
 		        args.SetProperty("other:odataparamname", odataParamName);
 	        }
@@ -525,7 +525,7 @@ namespace ODataProvider
 		        args.SetProperty("other:isfirstbound", "true");
             }
 
-            if (isFirstBound && isCollection && !parameterName.EndsWith("_table") && !ODataProvider.StringHelper.GD(associatedTable))
+            if (isFirstBound && isCollection && !parameterName.EndsWith("_table") && !ODataProvider.StringHelper.IsNullOrEmpty(associatedTable))
             {
                 args.GetWorkItem().Remove("*");
             }

@@ -19,12 +19,12 @@ namespace ODataProvider
             BuilderState settings = args.CreateItem();
             settings.CopyFrom(args.GetVariables());
             OAuthSettingsCopier.CopySettings(args, settings);
-            if (StringHelper.GD(settings.GetValue("granttype")))
+            if (StringHelper.IsNullOrEmpty(settings.GetValue("granttype")))
             {
                 settings.AI("granttype", "CODE");
             }
             OAuthFlow.LoadOAuthSettings(settings);
-            if (StringHelper.GD(settings.GetValue("OAuthAccessTokenUrl")))
+            if (StringHelper.IsNullOrEmpty(settings.GetValue("OAuthAccessTokenUrl")))
             {
                throw new CompileException("OAuthOps", "The attribute OAuthAccessTokenUrl is required by GetAccessToken.");
             }
@@ -48,7 +48,7 @@ namespace ODataProvider
             }
             oauth.SetParameters(extraParameters);
             string style = oauth.GetGrantType();
-            if (TextHelper.EqualsIgnoreCase(style, "client") && StringHelper.GD(oauth.GetUser()) && StringHelper.GD(oauth.GetOtherOptions()))
+            if (TextHelper.EqualsIgnoreCase(style, "client") && StringHelper.IsNullOrEmpty(oauth.GetUser()) && StringHelper.IsNullOrEmpty(oauth.GetOtherOptions()))
             {
                 oauth.SetOtherOptions("useBasicAuthToGetToken");
             }
@@ -68,11 +68,11 @@ namespace ODataProvider
                 OAuthFlow.DispatchTokenRequest(oauth, args, true, 0);
             }
 
-            if (!StringHelper.GD(oauth.GetToken()))
+            if (!StringHelper.IsNullOrEmpty(oauth.GetToken()))
             {
                 args.SetProperty("OAuthAccessToken", oauth.GetToken());
             }
-            if (!StringHelper.GD(oauth.GetTokenSecret()))
+            if (!StringHelper.IsNullOrEmpty(oauth.GetTokenSecret()))
             {
                 args.SetProperty("OAuthAccessTokenSecret", oauth.GetTokenSecret());
             }

@@ -19,12 +19,12 @@ namespace ODataProvider
             settings.CopyFrom(args.GetVariables());
             OAuthSettingsCopier.CopySettings(args, settings);
             OAuthFlow.LoadOAuthSettings(settings);
-            if (StringHelper.GD(settings.GetValue("OAuthAuthorizationUrl")))
+            if (StringHelper.IsNullOrEmpty(settings.GetValue("OAuthAuthorizationUrl")))
             {
                 throw new CompileException("OAuthOps", "The attribute OAuthAuthorizationUrl is required by GetUserAuthorizationURL.");
             }
             
-           if (StringHelper.GD(settings.GetValue("OAuthClientId")) && StringHelper.GD(settings.GetValue("client_id")))
+           if (StringHelper.IsNullOrEmpty(settings.GetValue("OAuthClientId")) && StringHelper.IsNullOrEmpty(settings.GetValue("client_id")))
             {
                 throw new CompileException("OAuthOps", "The attribute OAuthClientId is required by GetUserAuthorizationURL.");
             }
@@ -49,11 +49,11 @@ namespace ODataProvider
             oauth.SetParameters(extraParameters);
             String url = OAuthFlow.BuildRequestUrl(oauth, args, true);
             args.SetProperty("url", url);
-            if (!StringHelper.GD(oauth.GetToken()))
+            if (!StringHelper.IsNullOrEmpty(oauth.GetToken()))
             {
                 args.SetProperty("OAuthAccessToken", oauth.GetToken());
             }
-            if (!StringHelper.GD(oauth.GetTokenSecret()))
+            if (!StringHelper.IsNullOrEmpty(oauth.GetTokenSecret()))
             {
                 args.SetProperty("OAuthTokenSecret", oauth.GetTokenSecret());
             }

@@ -20,19 +20,19 @@ internal class GetRoleDefinitionBindings : ConnectionCommandBase,IParseListener 
     // A deferred URL supplied by the caller is used as is, and the list, item and principal inputs
     // are then ignored.
     url = args.GetVariable("RoleDefinitionBindingsDeferred");
-    if (StringHelper.GD(url)) {
+    if (StringHelper.IsNullOrEmpty(url)) {
       listName = args.GetVariable("listname");
       itemId = args.GetVariable("itemid");
       principalId = args.GetVariable("principalId");
-      if (StringHelper.GD(listName)) {
+      if (StringHelper.IsNullOrEmpty(listName)) {
         throw ErrorMessages.CreateError("SharePointException","An list name must be specified.");
       }
-      if (StringHelper.GD(principalId)) {
+      if (StringHelper.IsNullOrEmpty(principalId)) {
         throw ErrorMessages.CreateError("SharePointException","An RoleAssignment principal id must be specified.");
       }
       // With no item id, the bindings of the principal on the list itself are requested; with one,
       // the item-level role assignments are used.
-      if (StringHelper.GD(itemId)) {
+      if (StringHelper.IsNullOrEmpty(itemId)) {
         // Parameters are encoded with EncodePlusSigns before substitution, so a '+' in a list name
         // is not read as a space in the URL.
         url = StringHelper.Format("" + connector.GetApiUrl() + "/lists/getbytitle('{0}')/roleassignments/getbyprincipalid({1})/RoleDefinitionBindings",connector.EncodePlusSigns(new string[] { listName, principalId }));

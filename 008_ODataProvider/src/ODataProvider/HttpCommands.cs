@@ -24,7 +24,7 @@ internal class HttpRequestHelper {
 		request.SetPassword(StringHelper.EscapeXml(password));
 		request.SetApplicationUrn(url);
 		request.SetRealmType(0);
-		if(!StringHelper.GD(domain))
+		if(!StringHelper.IsNullOrEmpty(domain))
 		{
 		request.Config("SSODomain="+domain);
 		}
@@ -35,11 +35,11 @@ internal class HttpRequestHelper {
 		}
 		finally
 		{
-		if(!StringHelper.GD(logFile))
+		if(!StringHelper.IsNullOrEmpty(logFile))
 		{
 		sensitiveParams=null;
 		string sensitive=settings.GetValue("sensitiveurlparams");
-		if(!StringHelper.GD(sensitive))
+		if(!StringHelper.IsNullOrEmpty(sensitive))
 		{
 		sensitiveParams=new ValueList<string>();
 		sensitiveParams.W(StringHelper.Us(sensitive,true));
@@ -57,22 +57,22 @@ internal class HttpRequestHelper {
 	}
 	internal static void ConfigureProxy(OnlineSignIn request,BuilderState settings)
 	{
-		if(!StringHelper.GD(settings.GetValue("proxy_server")))
+		if(!StringHelper.IsNullOrEmpty(settings.GetValue("proxy_server")))
 		{
 		request.SetProxyServer(settings.GetValue("proxy_server"));
-		if(!StringHelper.GD(settings.GetValue("proxy_port")))
+		if(!StringHelper.IsNullOrEmpty(settings.GetValue("proxy_port")))
 		{
 		request.SetProxyPort(StringHelper.ToInt(settings.GetValue("proxy_port"),80));
 		}
-		if(!StringHelper.GD(settings.GetValue("proxy_user")))
+		if(!StringHelper.IsNullOrEmpty(settings.GetValue("proxy_user")))
 		{
 		request.SetProxyUser(settings.GetValue("proxy_user"));
 		}
-		if(!StringHelper.GD(settings.GetValue("proxy_password")))
+		if(!StringHelper.IsNullOrEmpty(settings.GetValue("proxy_password")))
 		{
 		request.SetProxyPassword(settings.GetValue("proxy_password"));
 		}
-		if(!StringHelper.GD(settings.GetValue("proxy_authscheme")))
+		if(!StringHelper.IsNullOrEmpty(settings.GetValue("proxy_authscheme")))
 		{
 		string authScheme=settings.GetValue("proxy_authscheme").ToLower();
 		if(authScheme.Equals("basic"))
@@ -108,7 +108,7 @@ internal class HttpRequestHelper {
 		}
 		}
 		}
-		if(!StringHelper.GD(settings.GetValue("proxy_ssltype")))
+		if(!StringHelper.IsNullOrEmpty(settings.GetValue("proxy_ssltype")))
 		{
 		string sslType=settings.GetValue("proxy_ssltype").ToLower();
 		if(sslType.Equals("always"))
@@ -140,28 +140,28 @@ internal class HttpRequestHelper {
 		}
 		else
 		{
-		if(!StringHelper.GD(settings.GetValue("proxy_auto"))&&StringHelper.ToBool(settings.GetValue("proxy_auto"),true))
+		if(!StringHelper.IsNullOrEmpty(settings.GetValue("proxy_auto"))&&StringHelper.ToBool(settings.GetValue("proxy_auto"),true))
 		{
 		request.Config("RaiseProxyReadErrors=false");
 		request.SetAutoDetectProxy(true);
 		}
 		}
-		if(!StringHelper.GD(settings.GetValue("firewall_server")))
+		if(!StringHelper.IsNullOrEmpty(settings.GetValue("firewall_server")))
 		{
 		request.Config("FirewallHost="+settings.GetValue("firewall_server"));
-		if(!StringHelper.GD(settings.GetValue("firewall_port")))
+		if(!StringHelper.IsNullOrEmpty(settings.GetValue("firewall_port")))
 		{
 		request.Config("FirewallPort="+settings.GetValue("firewall_port"));
 		}
-		if(!StringHelper.GD(settings.GetValue("firewall_user")))
+		if(!StringHelper.IsNullOrEmpty(settings.GetValue("firewall_user")))
 		{
 		request.Config("FirewallUser="+settings.GetValue("firewall_user"));
 		}
-		if(!StringHelper.GD(settings.GetValue("firewall_password")))
+		if(!StringHelper.IsNullOrEmpty(settings.GetValue("firewall_password")))
 		{
 		request.Config("FirewallPassword="+settings.GetValue("firewall_password"));
 		}
-		if(!StringHelper.GD(settings.GetValue("firewall_type")))
+		if(!StringHelper.IsNullOrEmpty(settings.GetValue("firewall_type")))
 		{
 		string firewallType=settings.GetValue("firewall_type").ToLower();
 		if(firewallType.Equals("none"))
@@ -192,7 +192,7 @@ internal class HttpRequestHelper {
 		}
 		}
 		string sslCert=settings.GetValue("sslcert");
-		if(!StringHelper.GD(sslCert))
+		if(!StringHelper.IsNullOrEmpty(sslCert))
 		{
 		if(!sslCert.Equals("*"))
 		{
@@ -338,13 +338,13 @@ internal class HttpGetCommand:CertificateFilter, ConnectionCommandBase {
 		N=args;
 		HttpRequest connection=HttpSchema.GetConnection(args);
 		string version=args.GetVariable("version");
-		if(!StringHelper.GD(version)&&(version.Equals("1.0")||version.Equals("2.0")))
+		if(!StringHelper.IsNullOrEmpty(version)&&(version.Equals("1.0")||version.Equals("2.0")))
 		{
 		OAuthContext oauth=OAuthContext.CreateFromSettings(args);
 		connection.W("Authorization",OAuthFlow.BuildSignedUrl(oauth,"GET",connection.eY()));
 		}
 		string localFile=args.GetVariable("localfile");
-		if(!StringHelper.GD(localFile))
+		if(!StringHelper.IsNullOrEmpty(localFile))
 		{
 		connection.lW(args.DC(localFile));
 		}
@@ -387,14 +387,14 @@ internal class HttpPostCommand:CertificateFilter, ConnectionCommandBase {
 		HttpRequest connection=HttpSchema.GetConnection(args);
 		HttpRequestHandler handler=new HttpRequestHandler(connection);
 		string postData=args.GetVariable("postdata");
-		if(StringHelper.GD(postData))
+		if(StringHelper.IsNullOrEmpty(postData))
 		{
 		postData=args.GetVariable("putdata");
 		}
 		string contentType=args.GetVariable("contenttype");
 		string version=args.GetVariable("version");
 		CamlStringBuilder body=new CamlStringBuilder();
-		if(StringHelper.GD(postData))
+		if(StringHelper.IsNullOrEmpty(postData))
 		{
 		if(args.GetVariableIndex("paramname")>0)
 		{
@@ -444,7 +444,7 @@ internal class HttpPostCommand:CertificateFilter, ConnectionCommandBase {
 		}
 		body.vQ(name);
 		body.vQ("=");
-		if(!StringHelper.GD(version)&&version.Equals("1.0"))
+		if(!StringHelper.IsNullOrEmpty(version)&&version.Equals("1.0"))
 		{
 		body.vQ(StringHelper.Gm(value));
 		}
@@ -461,7 +461,7 @@ internal class HttpPostCommand:CertificateFilter, ConnectionCommandBase {
 		{
 		if(postData.StartsWith("file://"))
 		{
-		if(StringHelper.GD(contentType))
+		if(StringHelper.IsNullOrEmpty(contentType))
 		{
 		contentType=GetContentType(TextHelper.Substring(postData,7));
 		}
@@ -469,7 +469,7 @@ internal class HttpPostCommand:CertificateFilter, ConnectionCommandBase {
 		}
 		else
 		{
-		if(StringHelper.GD(contentType))
+		if(StringHelper.IsNullOrEmpty(contentType))
 		{
 		if(StringHelper.EqualsIgnoreCase(method,"POST"))
 		{
@@ -482,7 +482,7 @@ internal class HttpPostCommand:CertificateFilter, ConnectionCommandBase {
 		}
 		if(contentType.Equals("application/x-www-form-urlencoded"))
 		{
-		if(!StringHelper.GD(version)&&version.Equals("1.0"))
+		if(!StringHelper.IsNullOrEmpty(version)&&version.Equals("1.0"))
 		{
 		body.vQ(StringHelper.Gm(postData));
 		}
@@ -501,7 +501,7 @@ internal class HttpPostCommand:CertificateFilter, ConnectionCommandBase {
 		{
 		handler.SetRequestBody(body.ToString());
 		}
-		if(!StringHelper.GD(version)&&(version.Equals("1.0")||version.Equals("2.0")))
+		if(!StringHelper.IsNullOrEmpty(version)&&(version.Equals("1.0")||version.Equals("2.0")))
 		{
 		OAuthContext oauth=OAuthContext.CreateFromSettings(args);
 		oauth.SetDescription(contentType);

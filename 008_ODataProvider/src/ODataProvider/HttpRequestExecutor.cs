@@ -42,13 +42,13 @@ namespace ODataProvider{
 		private void CreateHandler(CommandArguments a, string b)
 		{
 			string text = a.GetVariable("OAuthAccessToken");
-			bool flag = !StringHelper.GD(text) || StringHelper.ToBool(a.GetVariable("UseSSO"), false);
+			bool flag = !StringHelper.IsNullOrEmpty(text) || StringHelper.ToBool(a.GetVariable("UseSSO"), false);
 			if (flag)
 			{
 				this.context = a;
 				this.decoder = new TextDecoder("UTF8", (ITextSink)this);
 				HttpRequest cz = new HttpRequest(this.context.GetVariables());
-				flag = !StringHelper.GD(text);
+				flag = !StringHelper.IsNullOrEmpty(text);
 				if (flag)
 				{
 					cz.lR("Bearer " + text);

@@ -195,7 +195,7 @@ namespace ODataProvider {
      */
     public void SetRequestBody(string data) {
       postData = data;
-      if (!StringHelper.GD(data) && data.StartsWith("file://")) {
+      if (!StringHelper.IsNullOrEmpty(data) && data.StartsWith("file://")) {
           try {
             SetRequestBodyBytes(StringHelper.V(new FileSource(TextHelper.Substring(data, "file://".Length))));
           }
@@ -238,7 +238,7 @@ namespace ODataProvider {
 
     void ConfigureAuthentication(HttpRequest req)
     {
-      if (!StringHelper.GD(req.O())) {
+      if (!StringHelper.IsNullOrEmpty(req.O())) {
         if (StringHelper.EqualsIgnoreCase(req.O(), "basic")) {
           connection.I(0);
         }
@@ -254,17 +254,17 @@ namespace ODataProvider {
         else if (StringHelper.EqualsIgnoreCase(req.O(), "negotiate")) {
           connection.I(5);
 
-          if (!StringHelper.GD(req.Mx())) connection.xn("KerberosKDC=" + req.Mx());
-          if (!StringHelper.GD(req.Mv())) connection.xn("KerberosRealm=" + req.Mv());
+          if (!StringHelper.IsNullOrEmpty(req.Mx())) connection.xn("KerberosKDC=" + req.Mx());
+          if (!StringHelper.IsNullOrEmpty(req.Mv())) connection.xn("KerberosRealm=" + req.Mv());
         }
       }
 
-      if (!StringHelper.GD(req.Mi())) connection.xn("KerberosSPN=\"" + req.Mi() + "\"");
-      if (!StringHelper.GD(req.MR())) connection.xn("KerberosToken=\"" + req.MR() + "\"");
-      if (!StringHelper.GD(req.MK())) connection.xn("KerberosKeytabFile=\"" + req.MK() + "\"");
+      if (!StringHelper.IsNullOrEmpty(req.Mi())) connection.xn("KerberosSPN=\"" + req.Mi() + "\"");
+      if (!StringHelper.IsNullOrEmpty(req.MR())) connection.xn("KerberosToken=\"" + req.MR() + "\"");
+      if (!StringHelper.IsNullOrEmpty(req.MK())) connection.xn("KerberosKeytabFile=\"" + req.MK() + "\"");
 
-      if (!StringHelper.GD(req.ez())) connection.xS(req.ez());
-      if (!StringHelper.GD(req.ef())) connection.z(req.ef());
+      if (!StringHelper.IsNullOrEmpty(req.ez())) connection.xS(req.ez());
+      if (!StringHelper.IsNullOrEmpty(req.ef())) connection.z(req.ef());
     }
 
     void ConfigureLogging(HttpRequest req) {
@@ -289,7 +289,7 @@ namespace ODataProvider {
                 // readable text.
                 requestLog.ContentEncoding = IsCompressed(req.T()) || IsCompressed(req.lb("Content-encoding")) ? "BinaryHex" : null;
                 var prefixBuilder = new CamlStringBuilder();
-                if (!StringHelper.GD(connectionId)) {
+                if (!StringHelper.IsNullOrEmpty(connectionId)) {
                     prefixBuilder.vQ("[Connection: ").vQ(connectionId).vQ("]\t");
                 }
                 string prefix = prefixBuilder.ToString();
@@ -339,7 +339,7 @@ namespace ODataProvider {
   void ConfigureProxy(HttpRequest req) {
       string autoDetect = req.eM();
 
-      if (StringHelper.GD(autoDetect)) {
+      if (StringHelper.IsNullOrEmpty(autoDetect)) {
           autoDetect = "false";
       }
       else {
@@ -348,11 +348,11 @@ namespace ODataProvider {
 
       // Automatic detection overrides an explicit proxy host, and none of the manual proxy
       // settings are applied.
-      if (!StringHelper.GD(req.eA())      &&
+      if (!StringHelper.IsNullOrEmpty(req.eA())      &&
           !autoDetect.Equals("true")) {
         connection.k(req.eA(), req.eb());
 
-        if (!StringHelper.GD(req.ee()))
+        if (!StringHelper.IsNullOrEmpty(req.ee()))
         {
           if (StringHelper.EqualsIgnoreCase(req.ee(), "basic")) {
             connection.xx(0);
@@ -374,10 +374,10 @@ namespace ODataProvider {
           }
         }
 
-        if (!StringHelper.GD(req.eQ())) connection.xA(req.eQ());
-        if (!StringHelper.GD(req.eO())) connection.xE(req.eO());
+        if (!StringHelper.IsNullOrEmpty(req.eQ())) connection.xA(req.eQ());
+        if (!StringHelper.IsNullOrEmpty(req.eO())) connection.xE(req.eO());
 
-        if (!StringHelper.GD(req.ep())) connection.xn("ProxyAuthorization=" + req.ep());
+        if (!StringHelper.IsNullOrEmpty(req.ep())) connection.xn("ProxyAuthorization=" + req.ep());
         if (StringHelper.EqualsIgnoreCase(req.ew(), "auto")) {
           connection.xL(0);
         }
@@ -391,7 +391,7 @@ namespace ODataProvider {
           connection.xL(3);
         }
 
-        if (!StringHelper.GD(req.eG())) connection.xn("ProxyExceptionsList=" + req.eG());
+        if (!StringHelper.IsNullOrEmpty(req.eG())) connection.xn("ProxyExceptionsList=" + req.eG());
       }
 
     if (autoDetect.Equals("true")) {
@@ -402,11 +402,11 @@ namespace ODataProvider {
 
 
     void ConfigureFirewall(HttpRequest req) {
-        if (!StringHelper.GD(req.Mb())) {
+        if (!StringHelper.IsNullOrEmpty(req.Mb())) {
             connection.a();
             connection.v(req.Mb());
             connection.aan(req.MO());
-            if (!StringHelper.GD(req.Mw())) {
+            if (!StringHelper.IsNullOrEmpty(req.Mw())) {
                 connection.n(req.Mw());
                 connection.J(req.MG());
             }
@@ -428,7 +428,7 @@ namespace ODataProvider {
     void ConfigureCharset(HttpRequest req) {
         // Switching to a different replay file restarts at its first entry. Reusing the same file
         // keeps the position of the shared static index.
-        if (!StringHelper.GD(req.Mn())) {
+        if (!StringHelper.IsNullOrEmpty(req.Mn())) {
             if (!req.Mn().Equals(lastReplayFile)) {
                 ResetNextDataIndex();
             }
@@ -445,20 +445,20 @@ namespace ODataProvider {
             connection.y(req.MT());
         }
 
-        if (!StringHelper.GD(req.ei())) {
+        if (!StringHelper.IsNullOrEmpty(req.ei())) {
             // An unknown certificate type is rejected before anything is applied. A missing
             // password becomes empty and a missing subject becomes "*" (any).
             int certType = StringHelper.WY(req.eR());
             string certStore = req.ei();
-            string certPassword = StringHelper.GD(req.ev()) ? "" : req.ev();
-            string certSubject = StringHelper.GD(req.ex()) ? "*" : req.ex();
+            string certPassword = StringHelper.IsNullOrEmpty(req.ev()) ? "" : req.ev();
+            string certSubject = StringHelper.IsNullOrEmpty(req.ex()) ? "*" : req.ex();
             if (certType == -1) {
                 throw new ClientException("The SSLClientCertType value '" + req.eR() + "' is invalid.");
             }
             connection.n(certType, certStore, certPassword, certSubject);
         }
 
-        if (!StringHelper.GD(req.ec())) {
+        if (!StringHelper.IsNullOrEmpty(req.ec())) {
             bool loaded = false;
             // The server certificate value is tried as a file first, then as encoded data.
             // Failures are only logged, and the value is also always offered as CA certificates.
@@ -467,7 +467,7 @@ namespace ODataProvider {
                     connection.xI(req.ec());
                     loaded = true;
                 } catch (Exception ex) {
-                    if (!StringHelper.GD(request.GetLogFile())) {
+                    if (!StringHelper.IsNullOrEmpty(request.GetLogFile())) {
                       Logger.V(request.GetLogFile()).a(4, "SSLServerCert File: " + StringHelper.GetMessage(ex));
                     }
                 }
@@ -477,7 +477,7 @@ namespace ODataProvider {
               try {
                   connection.E(9, StringHelper.F(req.ec(), false), "", "*");
               } catch (Exception ex) {
-                  if (!StringHelper.GD(request.GetLogFile())) {
+                  if (!StringHelper.IsNullOrEmpty(request.GetLogFile())) {
                     Logger.V(request.GetLogFile()).a(4, "SSLServerCert Encoded: " + StringHelper.GetMessage(ex));
                   }
               }
@@ -487,7 +487,7 @@ namespace ODataProvider {
                 connection.xn("SSLServerCACerts=" +  StringHelper.F(req.ec(), false));
             }
             catch (Exception ex) {
-                if (!StringHelper.GD(request.GetLogFile())) {
+                if (!StringHelper.IsNullOrEmpty(request.GetLogFile())) {
                     Logger.V(request.GetLogFile()).a(4, "SSLServerCACert: " + StringHelper.GetMessage(ex));
                 }
             }
@@ -506,7 +506,7 @@ namespace ODataProvider {
 
         // A pooled request must have a pool key. Non-pooled requests build their key from URL and
         // certificate alone.
-        if (usePool && StringHelper.GD(poolKey)) {
+        if (usePool && StringHelper.IsNullOrEmpty(poolKey)) {
           throw new CompileException("500", "Unable to retrieve a connection from the pool. The connection pool key is not set.");
         }
 
@@ -530,7 +530,7 @@ namespace ODataProvider {
         connection.xn("SSLIncludeCertChain=True");
         connection.xn("SeparateHTTPErrors=True");
 
-        if (StringHelper.GD(req.pf())) {
+        if (StringHelper.IsNullOrEmpty(req.pf())) {
         	connection.xn("UserAgent=EvdeFen Data Provider Engine - www.evdefen.example - Accepts: gzip");
         }
         else {
@@ -595,7 +595,7 @@ namespace ODataProvider {
             bool? hideRequest = request.MD();
             bool? hideResponse = request.MS();
             SetupConnection(request);
-            if (!StringHelper.GD(configuredCharset)) charset = configuredCharset;
+            if (!StringHelper.IsNullOrEmpty(configuredCharset)) charset = configuredCharset;
             if (hideRequest != null) hideRequestData = hideRequest.Value;
             if (hideResponse != null) hideResponseData = hideResponse.Value;
         }
@@ -615,8 +615,8 @@ namespace ODataProvider {
                 /*
                     * Log info at level 2: connection, request, and timing
                     */
-                if (!StringHelper.GD(request.GetLogFile())) {
-                    if (!StringHelper.GD(connectionId)) {
+                if (!StringHelper.IsNullOrEmpty(request.GetLogFile())) {
+                    if (!StringHelper.IsNullOrEmpty(connectionId)) {
                         Logger.V(request.GetLogFile()).a(2, "[Connection: {0}]\t[Response: {1}] Request completed in {2} ms.", connectionId, requestId, "" + (end - start));
                     }
                     else {
@@ -636,7 +636,7 @@ namespace ODataProvider {
     }
 
     void SendRequest(String method) {
-        if (!StringHelper.GD(request.Mn())) {
+        if (!StringHelper.IsNullOrEmpty(request.Mn())) {
             string replayFile = request.Mn();
             SetupConnection(request);
 
@@ -653,14 +653,14 @@ namespace ODataProvider {
             if (pendingError != null) {
                 throw pendingError;
             }
-            if (StringHelper.GD(errorMessage)) {
+            if (StringHelper.IsNullOrEmpty(errorMessage)) {
               // In replay, only 2xx and 101 count as success. For example, 302 gives "HTTP
               // protocol error. 302" unless the error handler already supplied a message.
               if (statusCode > 0 && statusCode / 100 != 2 && statusCode != 101) {
                   errorMessage = "HTTP protocol error. " + statusCode;
               }
             }
-            if (!StringHelper.GD(errorMessage)) {
+            if (!StringHelper.IsNullOrEmpty(errorMessage)) {
                 HandleFailure(new CompileException("CoreException", errorMessage));
                 return;
             }
@@ -681,7 +681,7 @@ namespace ODataProvider {
 
         connection.xQ(request.eK());
 
-        if (!StringHelper.GD(request.Mc())) connection.M(request.Mc());
+        if (!StringHelper.IsNullOrEmpty(request.Mc())) connection.M(request.Mc());
 
         if (request.G() != null) connection.xy(request.G());
 
@@ -691,19 +691,19 @@ namespace ODataProvider {
             connection.f(0);
         }
 
-        if (!StringHelper.GD(request.b())) {
+        if (!StringHelper.IsNullOrEmpty(request.b())) {
         	connection.C(request.b());
         }
 
-        if (!StringHelper.GD(request.eU())) {
+        if (!StringHelper.IsNullOrEmpty(request.eU())) {
             connection.xC(request.eU());
         }
 
-        if (!StringHelper.GD(request.e())) {
+        if (!StringHelper.IsNullOrEmpty(request.e())) {
         	connection.L(request.e());
         }
 
-        if (!StringHelper.GD(request.Y())) {
+        if (!StringHelper.IsNullOrEmpty(request.Y())) {
           connection.Q(request.Y());
         }
 
@@ -746,7 +746,7 @@ namespace ODataProvider {
             }
             connection.xw(body);
         } else if (StringHelper.EqualsIgnoreCase(method, "get")) {
-            if (!StringHelper.GD(request.ML())) connection.o(request.ML());
+            if (!StringHelper.IsNullOrEmpty(request.ML())) connection.o(request.ML());
             connection.t("GET");
             connection.xw(body);
         } else if (TextHelper.EqualsIgnoreCase(method, "post")) {
@@ -800,10 +800,10 @@ namespace ODataProvider {
                          }
                          // The failure is logged here only if stage 0 never logged the request, so
                          // a request is logged at most once.
-                         if (!requestLogged && StringHelper.GD(request.GetLogFile()) == false) {
+                         if (!requestLogged && StringHelper.IsNullOrEmpty(request.GetLogFile()) == false) {
                              string url = RedactUrl(connection.f());
 
-                             if (!StringHelper.GD(connectionId)) {
+                             if (!StringHelper.IsNullOrEmpty(connectionId)) {
                                  Logger.V(request.GetLogFile()).a(2, "[Connection: {0}]\t[Request: {1}] {2} {3}. Error: {4}", connectionId, requestId, connection.I().ToUpper(), url, StringHelper.GetMessage(ex));
                              } else {
                                  Logger.V(request.GetLogFile()).a(2, "[Request: {0}] {1} {2}. Error: {3}", requestId, connection.I().ToUpper(), url, StringHelper.GetMessage(ex));
@@ -1024,7 +1024,7 @@ namespace ODataProvider {
 
           bool checkRequest = false;
 
-          if (!StringHelper.GD(expectedUrl)) {
+          if (!StringHelper.IsNullOrEmpty(expectedUrl)) {
               // extract parameters into tables for comparison
               ItemCollection<string> submittedParams, expectedParams;
               submittedParams = new ItemCollection<string>();
@@ -1040,7 +1040,7 @@ namespace ODataProvider {
                   string query = TextHelper.Substring( expectedUrl, (expectedUrl.IndexOf('?') + 1));
                   expectedParams = StringHelper.Wf(StringHelper.sZ(query, "&"));
                   for (int i = 0; i < expectedParams.r(); i++) {
-                     if (!StringHelper.GD(expectedParams.K(i))) {
+                     if (!StringHelper.IsNullOrEmpty(expectedParams.K(i))) {
                        // We need to UrlDecode the values for proper comparison.
                        expectedParams.i(StringHelper.UrlDecode((string)expectedParams[i]), i);
                      }
@@ -1056,7 +1056,7 @@ namespace ODataProvider {
                   string query = TextHelper.Substring( submittedBase, (submittedBase.IndexOf('?') + 1));
                   submittedParams = StringHelper.Wf(StringHelper.sZ(query, "&"));
                   for (int i = 0; i < submittedParams.r(); i++) {
-                     if (!StringHelper.GD(submittedParams.K(i))) {
+                     if (!StringHelper.IsNullOrEmpty(submittedParams.K(i))) {
                        // We need to UrlDecode the values for proper comparison.
                        submittedParams.i(StringHelper.UrlDecode((string)submittedParams[i]), i);
                      }
@@ -1098,7 +1098,7 @@ namespace ODataProvider {
               }
           }
 
-          if (!StringHelper.GD(expectedMethod)) {
+          if (!StringHelper.IsNullOrEmpty(expectedMethod)) {
               if (!TextHelper.EqualsIgnoreCase(expectedMethod, method)) {
                   throw new ClientException("The submitted method does not match the expected method. " +
                              "Submitted " + method + ". Expected " + expectedMethod + ".\r\nLines: " +
@@ -1163,7 +1163,7 @@ namespace ODataProvider {
               }
           }
           // See if a status code is expected
-          if (!StringHelper.GD(expectedStatus)) {
+          if (!StringHelper.IsNullOrEmpty(expectedStatus)) {
               // A non-numeric StatusCode falls back to 200. Setting the status before the response
               // headers are injected mirrors the live order of status, then headers, then
               // ProcessStage(1).
@@ -1195,7 +1195,7 @@ namespace ODataProvider {
                          "Please make sure the ResponseHeaders are set properly.");
               }
           }
-          if (!StringHelper.GD(expectedStatus)) {
+          if (!StringHelper.IsNullOrEmpty(expectedStatus)) {
               // Stage 1 is where error-status mapping happens. It runs only when the entry carries
               // StatusCode, so a replay without one never raises HTTP errors here.
               ProcessStage(1);
@@ -1218,7 +1218,7 @@ namespace ODataProvider {
           string expected = expectedRequest.ToString();
           if (checkRequest) {
               // check if we have postdata
-              if (StringHelper.GD(postData) && (postBytes == null)) {
+              if (StringHelper.IsNullOrEmpty(postData) && (postBytes == null)) {
                   throw new ClientException("Component failed to submit postdata when postdata was expected.");
               }
               // Binary post data is decoded into postData so that the XML, JSON and URL
@@ -1308,7 +1308,7 @@ namespace ODataProvider {
                     // Submitted data was not encoded and PostData may/may not be.
                     // We want to decode all that data to compare with what was submitted.
                     submitted = StringHelper.UP(postBytes, charset);
-                    if (StringHelper.GD(submitted)) {
+                    if (StringHelper.IsNullOrEmpty(submitted)) {
                       submitted = postData.Trim();
                     }
                   }
@@ -1631,7 +1631,7 @@ namespace ODataProvider {
             string value = (string)request.MQ().r(name);
             text.vQ(name);
             text.vQ(": ");
-            if (StringHelper.GD(value)) {
+            if (StringHelper.IsNullOrEmpty(value)) {
                 text.vQ("\"\"");
             } else {
                 text.vQ(value);
@@ -1674,11 +1674,11 @@ namespace ODataProvider {
 
     // Logs the request or response headers and handles error status codes.
     void ProcessStage(int stage) {
-        if (!StringHelper.GD(request.GetLogFile())) {
+        if (!StringHelper.IsNullOrEmpty(request.GetLogFile())) {
             if (stage == 0) {
                 var url = RedactUrl(connection.f());
 
-                if (!StringHelper.GD(connectionId)) {
+                if (!StringHelper.IsNullOrEmpty(connectionId)) {
                     Logger.V(request.GetLogFile()).a(2, "[Connection: {0}]\t[Request: {1}] {2} {3}", connectionId, requestId, connection.I().ToUpper(), url);
                 } else {
                     Logger.V(request.GetLogFile()).a(2, "[Request: {0}] {1} {2}", requestId, connection.I().ToUpper(), url);
@@ -1689,7 +1689,7 @@ namespace ODataProvider {
                 var text = new CamlStringBuilder();
 
                 if (stage == 0) {
-                    if (!StringHelper.GD(connectionId)) {
+                    if (!StringHelper.IsNullOrEmpty(connectionId)) {
                         text.vQ("[Connection: ").vQ(connectionId).vQ("]\t");
                     }
                     text.vQ("[Request: ").vQ(requestId).vQ("]\r\n[HTTP Headers]\r\n");
@@ -1697,7 +1697,7 @@ namespace ODataProvider {
                     text.vQ("\r\nUser: ").vQ( connection.u()) ;
                     text.vQ("\r\nPassword: ").vQ(StringHelper.jn(connection.aan(), ".", "*")  ).vQ("\r\n");
                     if ((connection.E() == 4) &&
-                      (StringHelper.GD(connection.u()) && StringHelper.GD(connection.aan()))) {
+                      (StringHelper.IsNullOrEmpty(connection.u()) && StringHelper.IsNullOrEmpty(connection.aan()))) {
                         text.vQ("NTLM: User and password were not specified, using credentials from the credential cache.\r\n");
                         if (statusCode == 401) {
                             text.vQ("NTLM: The server requested authentication but credentials were not specified and none were found in credential cache.\r\n");
@@ -1712,7 +1712,7 @@ namespace ODataProvider {
                     text.vQ("\r\n");
                     Logger.V(request.GetLogFile()).a(request.GetVerbosity(), text.ToString());
                 } else {
-                    if (!StringHelper.GD(connectionId)) {
+                    if (!StringHelper.IsNullOrEmpty(connectionId)) {
                         text.vQ("[Connection: ").vQ(connectionId).vQ("]\t");
                     }
                     text.vQ("[Response: ").vQ(requestId).vQ("]\r\n[HTTP Headers]\r\n");
@@ -1742,7 +1742,7 @@ namespace ODataProvider {
                 try
                 {
                   string contentType = null;
-                  if (!StringHelper.GD(request.Me())) {
+                  if (!StringHelper.IsNullOrEmpty(request.Me())) {
                     contentType = request.Me();
                   }
                   else {
@@ -1756,7 +1756,7 @@ namespace ODataProvider {
                 }
                 catch (CompileException ex)
                 {
-                  if (!StringHelper.GD(request.GetLogFile())) {
+                  if (!StringHelper.IsNullOrEmpty(request.GetLogFile())) {
                      AppendLog(responseLog, FormatError(ex));
                   }
                 }
@@ -1793,7 +1793,7 @@ namespace ODataProvider {
             }
         }
 
-        if (!StringHelper.GD(request.GetLogFile())) {
+        if (!StringHelper.IsNullOrEmpty(request.GetLogFile())) {
             if (stage == 0) {
                 // requestLog is created only when the level is 3 or higher, so that check must
                 // come before ByteCount is read.
@@ -1817,7 +1817,7 @@ namespace ODataProvider {
                     }
                 }
 
-                if (!StringHelper.GD(connectionId)) {
+                if (!StringHelper.IsNullOrEmpty(connectionId)) {
                     Logger.V(request.GetLogFile()).a(2, "[Connection: {0}]\t[Response: {1}] {2}, {3} Bytes Transferred", connectionId, requestId, connection.t(),  connection.xn("BytesTransferred"));
                 } else {
                     Logger.V(request.GetLogFile()).a(2, "[Response: {0}] {1}, {2} Bytes Transferred", requestId, connection.t(), connection.xn("BytesTransferred"));
@@ -1854,7 +1854,7 @@ namespace ODataProvider {
         /*
          * Log HTTP protocol data if LogLevel is 3 or greater
          */
-        if (StringHelper.GD(request.GetLogFile()) == false && request.GetVerbosity() >= 3) {
+        if (StringHelper.IsNullOrEmpty(request.GetLogFile()) == false && request.GetVerbosity() >= 3) {
             // Request bodies are redacted only when redaction is on, and then they are buffered as
             // text. Response bodies are logged raw. Either direction can be hidden entirely.
             if (direction == 0 && (hideRequestData == null || hideRequestData.Value == false)) {
@@ -1884,7 +1884,7 @@ namespace ODataProvider {
     }
 
     void LogRedirect(String url, bool[] follow) {
-        if (StringHelper.GD(request.GetLogFile()) == false && request.GetVerbosity() >= 2) {
+        if (StringHelper.IsNullOrEmpty(request.GetLogFile()) == false && request.GetVerbosity() >= 2) {
             Logger.V(request.GetLogFile()).a(2, "[Connection: {0}]\t[Request: {1}] Redirecting to {2}", connectionId, requestId, url);
         }
     }
@@ -1923,7 +1923,7 @@ namespace ODataProvider {
         }
 
         if (request.GetRecording().n &&
-            !StringHelper.GD(request.GetRecording().o) &&
+            !StringHelper.IsNullOrEmpty(request.GetRecording().o) &&
             (hideRequestData == null || hideRequestData.Value == false)) {
             start += 2;
             count = StringHelper.sZ(request.GetRecording().o, request.GetRecording().afz).Length;
@@ -2008,7 +2008,7 @@ namespace ODataProvider {
                 entry.vQ("EncodeResponse");
             }
 
-            if (StringHelper.GD(responseBody.Trim()) == false) {
+            if (StringHelper.IsNullOrEmpty(responseBody.Trim()) == false) {
                 start += 2;
                 // Line endings are normalised to CRLF before counting, so that ResponseLines
                 // matches the lines written.
@@ -2081,7 +2081,7 @@ namespace ODataProvider {
      */
     byte[] FormatError(CompileException error) {
         string message;
-        if (!StringHelper.GD(connectionId)) {
+        if (!StringHelper.IsNullOrEmpty(connectionId)) {
             message = StringHelper.Format("[Connection: {0}] [Request: {1}] Exception: {2}", connectionId, requestId, StringHelper.GetMessage(error));
         } else {
             message = StringHelper.Format("[Request: {0}] Exception: {1}", requestId, StringHelper.GetMessage(error));
@@ -2104,7 +2104,7 @@ namespace ODataProvider {
             message = errorHandler.a();
         }
 
-        if (StringHelper.GD(message)) {
+        if (StringHelper.IsNullOrEmpty(message)) {
             message = StringHelper.GetMessage(error);
         }
 
@@ -2113,24 +2113,24 @@ namespace ODataProvider {
         // branches message is never empty, so statusText is not used.
         if (request.eD()) {
             if (message.Equals("Action impossible while not connected.")) {
-                throw new FilterRule("" + statusCode, StringHelper.GD(message) ? statusText : message);
+                throw new FilterRule("" + statusCode, StringHelper.IsNullOrEmpty(message) ? statusText : message);
             }
             if (message.StartsWith("Connection failed: A connection attempt failed because the connected party did not properly respond after a period of time, or established connection failed because connected host has failed to respond")) {
-                throw new FilterRule("" + statusCode, StringHelper.GD(message) ? statusText : message);
+                throw new FilterRule("" + statusCode, StringHelper.IsNullOrEmpty(message) ? statusText : message);
             }
             if (message.StartsWith("Connection failed: An existing connection was forcibly closed") ||
                 message.StartsWith("Connection failed: Connection reset by peer")) {
-                throw new FilterRule("" + statusCode, StringHelper.GD(message) ? statusText : message);
+                throw new FilterRule("" + statusCode, StringHelper.IsNullOrEmpty(message) ? statusText : message);
             }
             if (message.StartsWith("Connection Closed")) {
-                throw new FilterRule("" + statusCode, StringHelper.GD(message) ? statusText : message);
+                throw new FilterRule("" + statusCode, StringHelper.IsNullOrEmpty(message) ? statusText : message);
             }
             if (message.Contains("An established connection was aborted by the software in your host machine")) {
-                throw new FilterRule("" + statusCode, StringHelper.GD(message) ? statusText : message);
+                throw new FilterRule("" + statusCode, StringHelper.IsNullOrEmpty(message) ? statusText : message);
             }
 
             if (statusCode == 504) {
-                throw new FilterRule("" + statusCode, StringHelper.GD(message) ? statusText : message);
+                throw new FilterRule("" + statusCode, StringHelper.IsNullOrEmpty(message) ? statusText : message);
             }
 
             if (error != null && error is ConnectionRefusedException) {
@@ -2148,10 +2148,10 @@ namespace ODataProvider {
                     refused.K() == 32000
                 ) {
                     string text = message;
-                    if (StringHelper.GD(text) && !StringHelper.EqualsIgnoreCase(statusText,"OK")) {
+                    if (StringHelper.IsNullOrEmpty(text) && !StringHelper.EqualsIgnoreCase(statusText,"OK")) {
                         text = statusText;
                     }
-                    if (StringHelper.GD(text)) {
+                    if (StringHelper.IsNullOrEmpty(text)) {
                         text = StringHelper.GetMessage(error);
                     }
                     throw new FilterRule("" + statusCode, text);
@@ -2174,21 +2174,21 @@ namespace ODataProvider {
         // 404 is kept distinct with its own code, and every other failure becomes ClientException.
         // Both branches use the same message, since errorMessage was just assigned.
         if (statusCode == 404) {
-            throw new CompileException("404", StringHelper.GD(errorMessage) ? message : errorMessage );
+            throw new CompileException("404", StringHelper.IsNullOrEmpty(errorMessage) ? message : errorMessage );
         }
 
-        throw new ClientException(StringHelper.GD(errorMessage) ? message : errorMessage );
+        throw new ClientException(StringHelper.IsNullOrEmpty(errorMessage) ? message : errorMessage );
     }
 
     void StoreCookie(string name, string value, string expires, string domain, string path, bool secure) {
         string cookie = value;
-        if (!StringHelper.GD(expires)) {
+        if (!StringHelper.IsNullOrEmpty(expires)) {
             cookie = cookie + "; expires=" + expires;
         }
-        if (!StringHelper.GD(domain)) {
+        if (!StringHelper.IsNullOrEmpty(domain)) {
             cookie = cookie + "; domain=" + domain;
         }
-        if (!StringHelper.GD(path)) {
+        if (!StringHelper.IsNullOrEmpty(path)) {
             cookie = cookie + "; path=" + path;
         }
         if (secure) {
@@ -2499,7 +2499,7 @@ namespace ODataProvider {
             // replay the connection reports zero, so the chunk size passed as total is used
             // instead.
             length = connection.h();
-            if (length == 0 && !StringHelper.GD(request.Mn())) {
+            if (length == 0 && !StringHelper.IsNullOrEmpty(request.Mn())) {
               length = (int)total;
             }
           }
@@ -2543,9 +2543,9 @@ namespace ODataProvider {
     }
 
     void HandleAuthentication(int level, string message, string kind) {
-      if (!StringHelper.GD(request.GetLogFile())) {
+      if (!StringHelper.IsNullOrEmpty(request.GetLogFile())) {
         if (kind != null && TextHelper.EqualsIgnoreCase(kind, "Kerberos")) {
-          if (!StringHelper.GD(connectionId)) {
+          if (!StringHelper.IsNullOrEmpty(connectionId)) {
             Logger.V(request.GetLogFile()).a(ToLoggerLogLevel(level), "[Connection: {0}]\t{1}", connectionId, message);
           } else {
             Logger.V(request.GetLogFile()).a(ToLoggerLogLevel(level), message);

@@ -27,7 +27,7 @@ namespace ODataProvider {
             this.contentSink = contentSink;
             this.request = request;
             request.SetListener(this);
-            if (!StringHelper.GD(requiredAttribute))
+            if (!StringHelper.IsNullOrEmpty(requiredAttribute))
             {
                 // Splits "Name: value" at the first colon, so the value may itself contain colons.
                 requiredHeader = TextHelper.Substring(requiredAttribute, 0, requiredAttribute.IndexOf(':'));
@@ -94,7 +94,7 @@ namespace ODataProvider {
             }
             // Matches only when the header name and the trimmed value are equal to the required
             // ones exactly, with case counted.
-            if (!(StringHelper.GD(requiredHeader) || !key.Equals(requiredHeader) || !requiredValue.Equals(value)))
+            if (!(StringHelper.IsNullOrEmpty(requiredHeader) || !key.Equals(requiredHeader) || !requiredValue.Equals(value)))
             {
                 headerFound = true;
             }

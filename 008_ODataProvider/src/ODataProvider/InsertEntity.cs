@@ -23,7 +23,7 @@ namespace ODataProvider {
         }
         private void RunBatchInsert(CommandArguments args) {
             SqlParser parser = (SqlParser)args.GetContextProperty("query");
-            bool flag = !StringHelper.GD(this.Connection.GetConnectionProperty("HTTPTestFile"));
+            bool flag = !StringHelper.IsNullOrEmpty(this.Connection.GetConnectionProperty("HTTPTestFile"));
             string batchId = flag ? "guid" : System.Guid.NewGuid().ToString();
             CamlStringBuilder body = new CamlStringBuilder();
             body.vQ("--batch_" + batchId + "\r\n");
@@ -49,7 +49,7 @@ namespace ODataProvider {
             ConnectionInfo connectionInfo = this.Connection.u();
             BuilderState[] rows;
             try {
-                rows = StringHelper.GD(sourceTable) ? null : connectionInfo.i(sourceTable);
+                rows = StringHelper.IsNullOrEmpty(sourceTable) ? null : connectionInfo.i(sourceTable);
             } catch (Exception ex) {
                 throw new ClientException(ErrorFormatter.GetMessage(ex));
             }
@@ -80,7 +80,7 @@ namespace ODataProvider {
                     string payload = this.SerializeEntity(rows[index], contentType, version, namedText, columns, keyColumns, fieldNames, "", "insert");
                     // The XML declaration is prepended only to non-empty XML payloads; JSON is
                     // sent as is.
-                    flag = StringHelper.GD(payload) || !contentType.Contains("xml");
+                    flag = StringHelper.IsNullOrEmpty(payload) || !contentType.Contains("xml");
                     if (!flag) {
                         payload = "<?xml version=\"1.0\" encoding=\"utf-8\" standalone=\"yes\"?>\r\n" + payload;
                     }
@@ -138,11 +138,11 @@ namespace ODataProvider {
                 BuilderState resultRow = this.Context.CreateItem();
                 string errorMessage = result.GetValue("error_message");
                 resultRow.AI("ErrorMessage", errorMessage);
-                resultRow.AI("Success", StringHelper.GD(errorMessage) ? "True" : "False");
+                resultRow.AI("Success", StringHelper.IsNullOrEmpty(errorMessage) ? "True" : "False");
 
                 int index = 0;
                 while (index < resultFields.Length) {
-                    flag = StringHelper.GD(resultFields[index]);
+                    flag = StringHelper.IsNullOrEmpty(resultFields[index]);
                     if (!flag) {
                         resultRow.AI(resultColumns[index].GetColumnName(), result.GetValue(resultFields[index]));
                     }

@@ -128,7 +128,7 @@ namespace ODataProvider
         public void WriteTriple(int col, string first, string second, string third)
         {
             string value = null;
-            if (!StringHelper.GD(currentField))
+            if (!StringHelper.IsNullOrEmpty(currentField))
             {
                 if (currentField.Contains(" "))
                 {

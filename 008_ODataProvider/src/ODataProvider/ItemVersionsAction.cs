@@ -21,14 +21,14 @@ namespace ODataProvider
 
             // Both the list name and the item ID are placed in the URL, so each must be present.
             string listName = args.GetVariable("originaltablename");
-            if (StringHelper.GD(listName))
+            if (StringHelper.IsNullOrEmpty(listName))
             {
                 throw ErrorMessages.CreateError("SharePointException",
                     "A list name must be specified.", new object[0]);
             }
 
             string itemId = args.GetVariable("itemid");
-            if (StringHelper.GD(itemId))
+            if (StringHelper.IsNullOrEmpty(itemId))
             {
                 throw ErrorMessages.CreateError("SharePointException",
                     "A item id must be specified.", new object[0]);

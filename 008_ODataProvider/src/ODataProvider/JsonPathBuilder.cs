@@ -41,7 +41,7 @@ namespace ODataProvider {
 			path = "";
 			for (var i = 0; i < parts.Length; i++) {
 				// Empty segments from doubled slashes are skipped, so "//a" turns into "/a".
-				if (!StringHelper.GD(parts[i])) {
+				if (!StringHelper.IsNullOrEmpty(parts[i])) {
 					int colon = parts[i].IndexOf(':');
 					string part = parts[i];
 					// Only the last segment keeps its bracket predicate, with whitespace and

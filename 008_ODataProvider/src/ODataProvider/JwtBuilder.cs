@@ -52,15 +52,15 @@ internal class JwtBuilder {
 		System.DateTime epoch=new System.DateTime(1970,1,1,0,0,0,0,System.DateTimeKind.Utc);
 		System.DateTime now=System.DateTime.Now.ToUniversalTime();
 		long issuedAt=((long)now.Subtract(epoch).TotalSeconds);
-		if(StringHelper.GD(context.GetJwtIssuer()))
+		if(StringHelper.IsNullOrEmpty(context.GetJwtIssuer()))
 		{
 		throw OAuthMessages.CreateException("OAuthException","The OAuth JWT Issuer, OAuth JWT Scope, OAuth JWT Audience properties must be specified.",new object[0]);
 		}
-		if(!StringHelper.GD(context.GetJwtScope()))
+		if(!StringHelper.IsNullOrEmpty(context.GetJwtScope()))
 		{
 		AddProperty(claims,"scope",context.GetJwtScope());
 		}
-		if(!StringHelper.GD(context.GetJwtAudience()))
+		if(!StringHelper.IsNullOrEmpty(context.GetJwtAudience()))
 		{
 		AddProperty(claims,"aud",context.GetJwtAudience());
 		}
@@ -85,7 +85,7 @@ internal class JwtBuilder {
 	}
 	internal void AddProperty(CamlStringBuilder builder, string name, object value)
 	{
-		if(value!=null&&(!(value is string)||!StringHelper.GD(value.ToString())))
+		if(value!=null&&(!(value is string)||!StringHelper.IsNullOrEmpty(value.ToString())))
 		{
 		builder.vQ("\""+name+"\""+":");
 		if(value is string)
@@ -128,13 +128,13 @@ internal class JwtBuilder {
 		string storePassword=context.GetJwtCertStorePassword();
 		string subject=context.GetJwtCertSubject();
 		string algorithm=context.GetJwtSignatureAlgorithm();
-		if(StringHelper.GD(store)||StringHelper.GD(subject)||storeType<=0)
+		if(StringHelper.IsNullOrEmpty(store)||StringHelper.IsNullOrEmpty(subject)||storeType<=0)
 		{
 		throw OAuthMessages.CreateException("OAuthException","The OAuth JWT Store Path, OAuth JWT Store Password, OAuth JWT Scope properties must be specified.",new object[0]);
 		}
 		string header=StringHelper.bT(BuildHeader());
 		string claims=StringHelper.bT(BuildClaims());
-		if(StringHelper.GD(algorithm)||!algorithm.Equals("RS256"))
+		if(StringHelper.IsNullOrEmpty(algorithm)||!algorithm.Equals("RS256"))
 		{
 		throw OAuthMessages.CreateException("OAuthException","Unknown JWT signature algorithm.",new object[0]);
 		}

@@ -11,7 +11,7 @@ namespace ODataProvider{
 			for (int i = 0; i < c.Length; i++)
 			{
 				string text = c[i];
-				bool flag = StringHelper.GD(request.GetVariable(text));
+				bool flag = StringHelper.IsNullOrEmpty(request.GetVariable(text));
 				if (flag)
 				{
 					throw ErrorMessages.CreateError("500", "The input, '{0}' must be specified.", new object[]
@@ -95,7 +95,7 @@ namespace ODataProvider{
 			if (flag)
 			{
 				string findLibrary = tables.GetExtraInfo6(a.ToLower(), "other:entitytypename");
-				flag = !StringHelper.GD(findLibrary);
+				flag = !StringHelper.IsNullOrEmpty(findLibrary);
 				if (flag)
 				{
 					b = FieldTypeNames.DecodeFieldName(findLibrary);

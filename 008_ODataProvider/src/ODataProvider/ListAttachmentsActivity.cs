@@ -17,7 +17,7 @@ namespace ODataProvider
 				StringHelper.ApplyCertificateFilter(rsbevent, null);
 				request.Pe("UsePlatformHTTPClient=true");
 			}
-			if(StringHelper.GD(rsbevent.GetVariable("list")))
+			if(StringHelper.IsNullOrEmpty(rsbevent.GetVariable("list")))
 			{
 				request.X(rsbevent.GetVariable("library"));
 			}
@@ -27,7 +27,7 @@ namespace ODataProvider
 			}
 
 			String cookieValue = request.Pe("HttpCookies");
-			if (!StringHelper.GD(cookieValue))
+			if (!StringHelper.IsNullOrEmpty(cookieValue))
 			{
 				request.Pe("HttpCookies="+cookieValue);
 			}

@@ -37,14 +37,14 @@ namespace ODataProvider
             {
                 throw ErrorMessages.CreateError("SharePoint Exception", ErrorFormatter.GetMessage(k), new object[0]);
             }
-            v = !StringHelper.GD(RequestData.GetValue("list"));
+            v = !StringHelper.IsNullOrEmpty(RequestData.GetValue("list"));
             if (!v)
             {
                 RequestData.AI("list", e);
                 RequestData.AI("query:table", e);
             }
             PendingErrors.Clear();
-            v = !isVersionView || StringHelper.GD(d);
+            v = !isVersionView || StringHelper.IsNullOrEmpty(d);
             if (!v)
             {
                 RequestData.AI("list", d);
@@ -114,7 +114,7 @@ namespace ODataProvider
                 p = false;
             }
             ab = base.Connection.GetConnectionProperty("calculateddatatype");
-            av = !StringHelper.GD(ab);
+            av = !StringHelper.IsNullOrEmpty(ab);
             if (!av)
             {
                 ab = "Calculated";
@@ -129,7 +129,7 @@ namespace ODataProvider
                 ah = StringHelper.ToInt(ad.GetValue("columnsize"), 0);
                 aj = ad.GetValue("displayname");
                 ak = ad.GetValue("name");
-                av = StringHelper.GD(aj) ? false : r;
+                av = StringHelper.IsNullOrEmpty(aj) ? false : r;
                 if (!av)
                 {
                     aj = ak;

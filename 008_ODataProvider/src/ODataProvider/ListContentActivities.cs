@@ -168,7 +168,7 @@ internal class ListFieldsActivity : ConnectionCommandBase, IParseListener {
 			string listName = args.GetVariable("list");
 			// Rejects an empty list name before any request is built, so no URL with an empty
 			// title is ever sent.
-			bool ok = !StringHelper.GD(listName);
+			bool ok = !StringHelper.IsNullOrEmpty(listName);
 			if (!ok) {
 				throw ErrorMessages.CreateError("SharePointException", "A list name must be specified.", new object[0]);
 			}
@@ -311,12 +311,12 @@ internal class ListPermissionsActivity : ConnectionCommandBase, IParseListener {
 			string listName = args.GetVariable("listname");
 			string itemId = args.GetVariable("itemid");
 			// The list name is required. The item id is optional.
-			bool ok = !StringHelper.GD(listName);
+			bool ok = !StringHelper.IsNullOrEmpty(listName);
 			if (!ok) {
 				throw ErrorMessages.CreateError("SharePointException", "An list name must be specified.", new object[0]);
 			}
 			string url;
-			ok = !StringHelper.GD(itemId);
+			ok = !StringHelper.IsNullOrEmpty(itemId);
 			// With no item id, the request targets the list's roleassignments. With an item id, it
 			// targets the item's roleassignments. Both list name and item id pass through
 			// EncodePlusSigns.

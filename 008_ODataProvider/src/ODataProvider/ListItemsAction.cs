@@ -60,7 +60,7 @@ namespace ODataProvider
                     .GetVariable("itemid")) + "</Value></Eq></Where></Query>");
 
             // The subfolder is sent only when one is given; the "*" default is sent as is.
-            if (!StringHelper.GD(args.GetVariable("subfolder")))
+            if (!StringHelper.IsNullOrEmpty(args.GetVariable("subfolder")))
             {
                 writer.Pe("Subfolder=" + args.GetVariable("subfolder"));
             }
@@ -138,7 +138,7 @@ namespace ODataProvider
             encodedUrl = writer.PJ(SharePointConnectionBuilder.BuildXPathAttribute("ows_EncodedAbsUrl"));
 
             // The link file name replaces the passed name only when that name is not empty.
-            if (!StringHelper.GD(filename))
+            if (!StringHelper.IsNullOrEmpty(filename))
             {
                 fileName = writer.PJ(SharePointConnectionBuilder.BuildXPathAttribute("ows_LinkFilename"));
             }

@@ -25,9 +25,9 @@ internal class ListRoles : ConnectionCommandBase, IDirectoryListener {
     try {
       // A user name takes priority over a group name. With neither, the unfiltered call e() is
       // used.
-      if (!StringHelper.GD(args.GetVariable("username"))) {
+      if (!StringHelper.IsNullOrEmpty(args.GetVariable("username"))) {
         batch.pz(args.GetVariable("username"));
-      } else if (!StringHelper.GD(args.GetVariable("groupname"))) {
+      } else if (!StringHelper.IsNullOrEmpty(args.GetVariable("groupname"))) {
         batch.pX(args.GetVariable("groupname"));
       } else {
         batch.e();

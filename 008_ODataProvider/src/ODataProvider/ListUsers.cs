@@ -21,10 +21,10 @@ internal class ListUsers : ConnectionCommandBase, IDirectoryListener {
     try {
       // Group and role filters are passed as batch options and may be combined. With neither, all
       // users are listed.
-      if (!StringHelper.GD(args.GetVariable("group"))) {
+      if (!StringHelper.IsNullOrEmpty(args.GetVariable("group"))) {
         batch.pv("UserGroup="+args.GetVariable("group"));
       }
-      if (!StringHelper.GD(args.GetVariable("role"))) {
+      if (!StringHelper.IsNullOrEmpty(args.GetVariable("role"))) {
         batch.pv("UserRole="+args.GetVariable("role"));
       }
       batch.X();

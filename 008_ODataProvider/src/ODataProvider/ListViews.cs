@@ -25,12 +25,12 @@ internal class ListViews : ConnectionCommandBase,ListViewSink {
       options.Bg(listName);
       // A view id takes priority, and the options object itself is queued as the only view.
       // Without a view id or a list, nothing is requested and no rows are written.
-      if (!StringHelper.GD(args.GetVariable("viewid"))) {
+      if (!StringHelper.IsNullOrEmpty(args.GetVariable("viewid"))) {
         options.Bf(args.GetVariable("viewid"));
         options.i();
         views.Add(options);
       }
-      else if (!StringHelper.GD(args.GetVariable("list"))) {
+      else if (!StringHelper.IsNullOrEmpty(args.GetVariable("list"))) {
         options.s();
       }
       SharePointConnectionBuilder.LogDiagnosticsBy(args,options);

@@ -52,7 +52,7 @@ internal class LocalizedMessages : LocalizableBase {
     String result = message;
     if (language.Equals(Localizer.C)) {
       String translated = messages.e(message);
-      if (!StringHelper.GD(translated)) {
+      if (!StringHelper.IsNullOrEmpty(translated)) {
         result = translated;
       }
     }

@@ -141,13 +141,13 @@ namespace ODataProvider {
 			// The visitor runs only when the FROM table has a name. The column map is keyed by the
 			// lower-cased table name so that lookups made while visiting do not depend on the case
 			// the query used.
-			if (fromTable != null && !StringHelper.GD(fromTable.GetName()))
+			if (fromTable != null && !StringHelper.IsNullOrEmpty(fromTable.GetName()))
 			{
 				// The catalog and schema of the FROM table are passed as the first two arguments
 				// and its name as the third, which GetColumns reads as the table type that selects
 				// the system table.
 				EvdeFen.Sql.ColumnInfo[] columns = GetColumns(fromTable.GetCatalog(), fromTable.GetSchema(), fromTable.GetName());
-				if (!StringHelper.GD(select.GetTableName()))
+				if (!StringHelper.IsNullOrEmpty(select.GetTableName()))
 				{
 					hashtable.O(select.GetTableName().ToLower(), new ColumnResolver(columns));
 				}
@@ -583,7 +583,7 @@ namespace ODataProvider {
 						{
 							BuilderState result = enumerator.Current;
 							BuilderState row = SessionFactory.CreateSession();
-							row.AI("Id", result.GetValue((StringHelper.GD(lastRowID)) ? "Id" : lastRowID));
+							row.AI("Id", result.GetValue((StringHelper.IsNullOrEmpty(lastRowID)) ? "Id" : lastRowID));
 							row.AI("Batch", batch);
 							row.AI("Operation", operation);
 							// A row that is not marked successful gets a message only when it has
@@ -594,9 +594,9 @@ namespace ODataProvider {
 							{
 								string errorMessage = result.GetValue("ErrorMessage");
 								string errorStatusCode = result.GetValue("ErrorStatusCode");
-								if (!StringHelper.GD(errorMessage))
+								if (!StringHelper.IsNullOrEmpty(errorMessage))
 								{
-									string message = (!StringHelper.GD(errorStatusCode)) ? (errorStatusCode + ":" + errorMessage) : "FAILED";
+									string message = (!StringHelper.IsNullOrEmpty(errorStatusCode)) ? (errorStatusCode + ":" + errorMessage) : "FAILED";
 									row.AI("Message", message);
 								}
 							}
@@ -635,7 +635,7 @@ namespace ODataProvider {
 						int index3 = resultInfo.W("ErrorMessage", (string)null);
 						// The value -1 means no key column, so the Id cell is left unset for every
 						// row.
-						int num = (StringHelper.GD(lastRowID)) ? -1 : resultInfo.W(lastRowID, (string)null);
+						int num = (StringHelper.IsNullOrEmpty(lastRowID)) ? -1 : resultInfo.W(lastRowID, (string)null);
 						while (iResultSet.Next())
 						{
 							BuilderState row = SessionFactory.CreateSession();
@@ -649,9 +649,9 @@ namespace ODataProvider {
 							{
 								string errorMessage = (string)iResultSet.GetValue(index3, 16);
 								string errorStatusCode = (string)iResultSet.GetValue(index2, 16);
-								if (!StringHelper.GD(errorMessage))
+								if (!StringHelper.IsNullOrEmpty(errorMessage))
 								{
-									string message = (!StringHelper.GD(errorStatusCode)) ? (errorStatusCode + ":" + errorMessage) : "FAILED";
+									string message = (!StringHelper.IsNullOrEmpty(errorStatusCode)) ? (errorStatusCode + ":" + errorMessage) : "FAILED";
 									row.AI("Message", message);
 								}
 							}
@@ -948,7 +948,7 @@ namespace ODataProvider {
 				}
 				// A type name from the data type extension takes precedence. The numeric type is
 				// mapped only when the extension is absent or returns an empty name.
-				if (StringHelper.GD(dataTypeName))
+				if (StringHelper.IsNullOrEmpty(dataTypeName))
 				{
 					dataTypeName = TypeNameMapper.P(dataType);
 				}
@@ -1087,7 +1087,7 @@ namespace ODataProvider {
 			{
 				procedures.s(5, procedureNameFilter, "ProcedureName");
 			}
-			if (!StringHelper.GD(pType))
+			if (!StringHelper.IsNullOrEmpty(pType))
 			{
 				procedures.s(5, pType, "ProcedureType");
 			}
@@ -1123,7 +1123,7 @@ namespace ODataProvider {
 			}
 			// A ColumnName criterion is applied here a second time, alongside the raw column
 			// filter above.
-			if (!StringHelper.GD(columnPattern))
+			if (!StringHelper.IsNullOrEmpty(columnPattern))
 			{
 				spColumns.s(5, columnPattern, "ColumnName");
 			}
@@ -1173,7 +1173,7 @@ namespace ODataProvider {
 			// An empty query text passes a null statement, and the rows then come from status with
 			// no replication statement given. A non-empty text must parse as a REPLICATE
 			// statement.
-			if (!StringHelper.GD(queryText))
+			if (!StringHelper.IsNullOrEmpty(queryText))
 			{
 				replicate = EvdeFen.Sql.SqlParser.Parse(queryText).GetReplicate();
 			}
@@ -1810,7 +1810,7 @@ namespace ODataProvider {
 					{
 						throw new CompileException("ParseReference", ErrorFactory2.Format("CustomizedSysTableOrViewColumns value is invalid.", new object[0]));
 					}
-					if (!StringHelper.GD(outputName) && !StringHelper.GD(sourceName))
+					if (!StringHelper.IsNullOrEmpty(outputName) && !StringHelper.IsNullOrEmpty(sourceName))
 					{
 						overrides.Add(new ColumnOverride(outputName, sourceName));
 					}
@@ -1868,7 +1868,7 @@ namespace ODataProvider {
 				row.AI("IsKey", "true");
 				row.AI("IsForeignKey", "false");
 				string extraInfo = columnInfo.GetExtraInfo("PrimaryKeyName");
-				if (!StringHelper.GD(extraInfo))
+				if (!StringHelper.IsNullOrEmpty(extraInfo))
 				{
 					row.AI("PrimaryKeyName", extraInfo);
 				}
@@ -2166,7 +2166,7 @@ namespace ODataProvider {
 		/// </summary>
 		private static string FormatFunctionList(string functions, string defaultFunctions)
 		{
-			if (StringHelper.GD(functions))
+			if (StringHelper.IsNullOrEmpty(functions))
 			{
 				return defaultFunctions;
 			}
@@ -2218,7 +2218,7 @@ namespace ODataProvider {
 			// With no type passed in, the table's own type decides the default. Views default to
 			// not updateable and everything else to updateable, unless the IsUpdateable extra info
 			// says otherwise.
-			if (StringHelper.GD(tableType))
+			if (StringHelper.IsNullOrEmpty(tableType))
 			{
 				tableType = table.GetTableType();
 			}

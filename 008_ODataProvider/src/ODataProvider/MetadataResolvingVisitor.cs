@@ -60,7 +60,7 @@ namespace ODataProvider
                 }
 
                 // When the metadata rows give no table name, the name passed in is used.
-                flag = !StringHelper.GD(text);
+                flag = !StringHelper.IsNullOrEmpty(text);
                 if (!flag)
                 {
                     text = name;

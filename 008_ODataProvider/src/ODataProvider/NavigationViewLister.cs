@@ -15,7 +15,7 @@ namespace ODataProvider {
     /// misspelled option name is also accepted.
     /// </summary>
     public void LoadNavigation(CommandArguments args) {
-      if (StringHelper.GD(ServiceUrl)) {
+      if (StringHelper.IsNullOrEmpty(ServiceUrl)) {
         ServiceUrl = RequestData.GetValue("url");
       }
 

@@ -48,12 +48,12 @@ namespace ODataProvider
             string host = ExtractHost(args.GetVariable("siteURL"));
             string realm = ExtractRealm(args, args.GetVariable("siteURL"));
 
-            if (StringHelper.GD(host))
+            if (StringHelper.IsNullOrEmpty(host))
             {
                 throw new CompileException("SharePoint Exception",
                         "Retrieving SharePoint host name failed.");
             }
-            if (StringHelper.GD(realm))
+            if (StringHelper.IsNullOrEmpty(realm))
             {
                 throw new CompileException("SharePoint Exception",
                         "Retrieving SharePoint realm failed.");
@@ -134,7 +134,7 @@ namespace ODataProvider
                 }
             }
 
-            if (!StringHelper.GD(authenticateHeader))
+            if (!StringHelper.IsNullOrEmpty(authenticateHeader))
             {
                 string[] parts = TextHelper.Split(authenticateHeader, ",");
 

@@ -65,20 +65,20 @@ namespace ODataProvider{
 			bool useSharePointOnline = false;
 			bool useSapBusinessOne = false;
 			bool useSapBiPlatform = false;
-			if (!StringHelper.GD(connection.GetConnectionProperty("Url")) && StringHelper.GD(state.GetValue("url"))) {
+			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("Url")) && StringHelper.IsNullOrEmpty(state.GetValue("url"))) {
 				url = connection.GetConnectionProperty("Url");
 				state.AI("url", url);
 				state.AI("baseurl", url);
 				url = url.ToLower();
 			}
 
-			if (!StringHelper.GD(connection.GetConnectionProperty("Password"))) {
+			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("Password"))) {
 				state.AI("password", connection.GetConnectionProperty("Password"));
 			}
-			if (!StringHelper.GD(connection.GetConnectionProperty("User"))) {
+			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("User"))) {
 				state.AI("user", connection.GetConnectionProperty("User"));
 			}
-			if (!StringHelper.GD(connection.GetConnectionProperty("authscheme"))) {
+			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("authscheme"))) {
 				string authScheme = connection.GetConnectionProperty("authscheme");
 				if (TextHelper.EqualsIgnoreCase(authScheme, "SHAREPOINTONLINE")) {
 					state.AI("authscheme", "NONE");
@@ -96,53 +96,53 @@ namespace ODataProvider{
 					state.AI("authscheme", authScheme);
 				}
 			}
-			if (!StringHelper.GD(connection.GetConnectionProperty("UseIdUrl"))) {
+			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("UseIdUrl"))) {
 				state.AI("useprimarykeys", "" + !StringHelper.ToBool(connection.GetConnectionProperty("UseIdUrl"), false));
 			}
-			if (!StringHelper.GD(connection.GetConnectionProperty("KerbosSPN"))) {
+			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("KerbosSPN"))) {
 				state.AI("kerberosspn", connection.GetConnectionProperty("KerbosSPN"));
 			}
-			if (!StringHelper.GD(connection.GetConnectionProperty("Charset"))) {
+			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("Charset"))) {
 				state.AI("charset", connection.GetConnectionProperty("Charset"));
 			}
-			if (!StringHelper.GD(connection.GetConnectionProperty("DataFormat"))) {
+			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("DataFormat"))) {
 				state.AI("format", connection.GetConnectionProperty("DataFormat"));
 			}
-			if (!StringHelper.GD(connection.GetConnectionProperty("ODataVersion")) && !connection.GetConnectionProperty("ODataVersion").ToUpper().Equals("AUTO")) {
+			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("ODataVersion")) && !connection.GetConnectionProperty("ODataVersion").ToUpper().Equals("AUTO")) {
 				state.AI("odataversion", connection.GetConnectionProperty("ODataVersion"));
 				state.AI("_persist_detectedodataversion", connection.GetConnectionProperty("ODataVersion"));
 			}
-			else if (!StringHelper.GD(connection.GetConnectionProperty("_persist_detectedodataversion"))) {
+			else if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("_persist_detectedodataversion"))) {
 				state.AI("odataversion", connection.GetConnectionProperty("_persist_detectedodataversion"));
 			}
 			else {
 				state.AI("odataversion", "auto");
 			}
-			if (!StringHelper.GD(connection.GetConnectionProperty("OAuthAccessToken"))) {
+			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("OAuthAccessToken"))) {
 				state.AI("OAuthAccessToken", connection.GetConnectionProperty("OAuthAccessToken"));
 			}
-			if (!StringHelper.GD(connection.GetConnectionProperty("OAuthAccessTokenSecret"))) {
+			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("OAuthAccessTokenSecret"))) {
 				state.AI("OAuthAccessTokenSecret", connection.GetConnectionProperty("OAuthAccessTokenSecret"));
 			}
-			if (!StringHelper.GD(connection.GetConnectionProperty("OAuthClientId"))) {
+			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("OAuthClientId"))) {
 				state.AI("OAuthClientID", connection.GetConnectionProperty("OAuthClientId"));
 			}
-			if (!StringHelper.GD(connection.GetConnectionProperty("OAuthClientSecret"))) {
+			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("OAuthClientSecret"))) {
 				state.AI("OAuthClientSecret", connection.GetConnectionProperty("OAuthClientSecret"));
 			}
-			if (!StringHelper.GD(connection.GetConnectionProperty("OAuthVersion"))) {
+			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("OAuthVersion"))) {
 				state.AI("version", connection.GetConnectionProperty("OAuthVersion"));
 			}
-			if (!StringHelper.GD(connection.GetConnectionProperty("OAuthAuthorizationUrl"))) {
+			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("OAuthAuthorizationUrl"))) {
 				state.AI("OAuthAuthorizationUrl", connection.GetConnectionProperty("OAuthAuthorizationUrl"));
 			}
-			if (!StringHelper.GD(connection.GetConnectionProperty("OAuthAccessTokenUrl"))) {
+			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("OAuthAccessTokenUrl"))) {
 				state.AI("OAuthAccessTokenUrl", connection.GetConnectionProperty("OAuthAccessTokenUrl"));
 			}
-			if (!StringHelper.GD(connection.GetConnectionProperty("OAuthRequestTokenUrl"))) {
+			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("OAuthRequestTokenUrl"))) {
 				state.AI("OAuthRequestTokenUrl", connection.GetConnectionProperty("OAuthRequestTokenUrl"));
 			}
-			if (!StringHelper.GD(connection.GetConnectionProperty("OAuthParams"))) {
+			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("OAuthParams"))) {
 				string[] oauthParams = StringHelper.sZ(connection.GetConnectionProperty("OAuthParams"), ",");
 				for (int i = 0; i < oauthParams.Length; i++) {
 					if (oauthParams[i].IndexOf("=") == -1 || oauthParams[i].IndexOf("=") == oauthParams[i].Length - 1) {
@@ -154,36 +154,36 @@ namespace ODataProvider{
 					state.AI("OAuthParam:" + pname, pvalue);
 				}
 			}
-			if (!StringHelper.GD(connection.GetConnectionProperty("OAuthLaunchBrowserCmd"))) {
+			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("OAuthLaunchBrowserCmd"))) {
 				state.AI("launch_browser_cmd", connection.GetConnectionProperty("OAuthLaunchBrowserCmd"));
 			}
-			if (!StringHelper.GD(connection.GetConnectionProperty("OAuthGrantType"))) {
+			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("OAuthGrantType"))) {
 				state.AI("GrantType", connection.GetConnectionProperty("OAuthGrantType").ToUpper());
 			}
-			if (!StringHelper.GD(connection.GetConnectionProperty("CallbackUrl"))) {
+			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("CallbackUrl"))) {
 				state.AI("CallbackUrl", connection.GetConnectionProperty("CallbackUrl"));
 			}
-			if (!StringHelper.GD(connection.GetConnectionProperty("SortColumns"))) {
+			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("SortColumns"))) {
 				state.AI("sortcolumns", connection.GetConnectionProperty("SortColumns"));
 			}
-			if (!StringHelper.GD(connection.GetConnectionProperty("UseEtags"))) {
+			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("UseEtags"))) {
 				state.AI("useetags", connection.GetConnectionProperty("UseEtags"));
 			}
-			if (!StringHelper.GD(connection.GetConnectionProperty("_sapcookie"))) {
+			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("_sapcookie"))) {
 				ColumnProvider.m(connection.GetConnectionProperty("_sapcookie"), state);
 			}
-			if (!StringHelper.GD(connection.GetConnectionProperty("CollectionFormat"))) {
+			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("CollectionFormat"))) {
 				state.AI("collectionformat", connection.GetConnectionProperty("CollectionFormat"));
 			}
-			if (!StringHelper.GD(connection.GetConnectionProperty("_odataserviceurl"))) {
+			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("_odataserviceurl"))) {
 				state.AI("_odataserviceurl", connection.GetConnectionProperty("_odataserviceurl"));
 			}
-			if (!StringHelper.GD(connection.GetConnectionProperty("_odatatablefeeddata"))) {
+			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("_odatatablefeeddata"))) {
 				state.AI("_odatatablefeeddata", connection.GetConnectionProperty("_odatatablefeeddata"));
 			}
 			if (useSharePointOnline) {
 				string cookie = GetSharePointOnlineCookie(connection.GetConnectionProperty("User") == null ? "" : connection.GetConnectionProperty("User"), connection.GetConnectionProperty("Password") == null ? "" : connection.GetConnectionProperty("Password"), url, connection, state);
-				if (!StringHelper.GD(cookie) && cookie.IndexOf('=') > -1) {
+				if (!StringHelper.IsNullOrEmpty(cookie) && cookie.IndexOf('=') > -1) {
 					ColumnProvider.m(state, TextHelper.Substring(cookie, 0, cookie.IndexOf('=')), TextHelper.Substring(cookie, cookie.IndexOf('=') + 1));
 					state.AI("usesponlineauth", "true");
 				}
@@ -194,31 +194,31 @@ namespace ODataProvider{
 			else if (useSapBiPlatform) {
 				ApplySapBiPlatformAuth(args, connection, state);
 			}
-			if (!StringHelper.GD(connection.GetConnectionProperty("SupportsExpand"))) {
+			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("SupportsExpand"))) {
 				state.AI("supportsexpand", connection.GetConnectionProperty("SupportsExpand"));
 			}
-			if (!StringHelper.GD(connection.GetConnectionProperty("UseLowercaseForBearerToken"))) {
+			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("UseLowercaseForBearerToken"))) {
 				state.AI("UseLowerCaseForBearerToken", connection.GetConnectionProperty("UseLowercaseForBearerToken"));
 			}
-			if (!StringHelper.GD(connection.GetConnectionProperty("UseDotNETSpaceEscape"))) {
+			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("UseDotNETSpaceEscape"))) {
 				state.AI("UseDotNETSpaceEscape", connection.GetConnectionProperty("UseDotNETSpaceEscape"));
 			}
 		}
 
 		public static string GetSharePointOnlineCookie(string user, string password, string url, SharePointConnection2 connection, BuilderState state) {
-			if (StringHelper.GD(user) || StringHelper.GD(password)) {
+			if (StringHelper.IsNullOrEmpty(user) || StringHelper.IsNullOrEmpty(password)) {
 				throw LocalizedMessages.CreateError("Connection", "A user and password must be specified to use SharePoint Online Authentication.");
 			}
 
 			string cookie = "";
-			if (!StringHelper.GD(connection.GetConnectionProperty("authcookie"))) {
+			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("authcookie"))) {
 				cookie = connection.GetConnectionProperty("authcookie");
 			}
 			else {
 				string cookieState = GetCookieState(connection);
 				if (cookieState.Equals("old")) {
 					cookie = HttpRequestHelper.SendRequest(user, password, url, state);
-					if (!StringHelper.GD(cookie)) {
+					if (!StringHelper.IsNullOrEmpty(cookie)) {
 						connection.SetConnectionProperty("_persist_expires", "" + GetCookieExpiryMinutes(connection));
 						connection.SetConnectionProperty("_persist_cookie", cookie);
 					}
@@ -232,7 +232,7 @@ namespace ODataProvider{
 
 
 		public static void ApplySapBiPlatformAuth(CommandArguments args, SharePointConnection2 connection, BuilderState state) {
-			if (StringHelper.GD(connection.GetConnectionProperty("_persist_sapbotoken")) && !StringHelper.GD(connection.GetConnectionProperty("User")) && !StringHelper.GD(connection.GetConnectionProperty("Password"))) {
+			if (StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("_persist_sapbotoken")) && !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("User")) && !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("Password"))) {
 				String logonUrl = null;
 				try {
 					Uri uri = new Uri(connection.GetConnectionProperty("Url"));
@@ -248,7 +248,7 @@ namespace ODataProvider{
 				String content = null;
 				if (results != null && results.Length > 0) {
 					content = results[0].GetValue("content");
-					if (!StringHelper.GD(content) && content.IndexOf("<attr name=\"auth\"") > -1) {
+					if (!StringHelper.IsNullOrEmpty(content) && content.IndexOf("<attr name=\"auth\"") > -1) {
 						authType = TextHelper.Substring(content, content.IndexOf("<attr name=\"auth\""));
 						authType = TextHelper.Substring(authType, authType.IndexOf('>') + 1, authType.IndexOf("</"));
 					}
@@ -264,7 +264,7 @@ namespace ODataProvider{
 					results = args.CallForItems(new HttpPostCommand(), state);
 					if (results != null && results.Length > 0) {
 						content = results[0].GetValue("content");
-						if (!StringHelper.GD(content) && content.IndexOf("<attr name=\"LogonToken\"") > -1) {
+						if (!StringHelper.IsNullOrEmpty(content) && content.IndexOf("<attr name=\"LogonToken\"") > -1) {
 							string token = TextHelper.Substring(content, content.IndexOf("<attr name=\"LogonToken\""));
 							token = TextHelper.Substring(token, token.IndexOf(">") + 1, token.IndexOf("</"));
 							connection.SetConnectionProperty("_persist_sapbotoken", token);
@@ -274,14 +274,14 @@ namespace ODataProvider{
 				state.Remove("postdata");
 				state.Remove("url");
 			}
-			if (!StringHelper.GD(connection.GetConnectionProperty("_persist_sapbotoken"))) {
+			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("_persist_sapbotoken"))) {
 				state.AddValue("header:name", "X-SAP-LogonToken");
 				state.AddValue("header:value", connection.GetConnectionProperty("_persist_sapbotoken"));
 			}
 		}
 
 		public static void ApplySapBusinessOneSettings(CommandArguments args, SharePointConnection2 connection, BuilderState state) {
-			string companyDb = !StringHelper.GD(connection.GetConnectionProperty("SAPCompanyDB")) ? connection.GetConnectionProperty("SAPCompanyDB") : connection.GetConnectionProperty("CompanyDB");
+			string companyDb = !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("SAPCompanyDB")) ? connection.GetConnectionProperty("SAPCompanyDB") : connection.GetConnectionProperty("CompanyDB");
 			String cookies = GetSapBusinessOneCookie(connection.GetConnectionProperty("User") == null ? "" : connection.GetConnectionProperty("User"), connection.GetConnectionProperty("Password") == null ? "" : connection.GetConnectionProperty("Password"), companyDb, connection, state, args);
 			String[] lines = StringHelper.je(cookies, true, "\r\n");
 			for (int i = 0; i < lines.Length; i++) {
@@ -290,12 +290,12 @@ namespace ODataProvider{
 		}
 
 		public static string GetSapBusinessOneCookie(string user, string password, string companyDb, SharePointConnection2 connection, BuilderState state, CommandArguments args) {
-			if (StringHelper.GD(user) || StringHelper.GD(password) || StringHelper.GD(companyDb)) {
+			if (StringHelper.IsNullOrEmpty(user) || StringHelper.IsNullOrEmpty(password) || StringHelper.IsNullOrEmpty(companyDb)) {
 				throw ValueResolver.CreateException("Connection", "A user, password, and SAP company must be spedified to connect to SAP Business One.");
 			}
 
 			String cookie = null;
-			if (!StringHelper.GD(connection.GetConnectionProperty("authcookie"))) {
+			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("authcookie"))) {
 				cookie = connection.GetConnectionProperty("authcookie");
 			}
 			else {
@@ -309,7 +309,7 @@ namespace ODataProvider{
 					if (results.Length > 0 && results[0].GetValue("cookies") != null)
 						cookie = results[0].GetValue("cookies");
 
-					if (!StringHelper.GD(cookie)) {
+					if (!StringHelper.IsNullOrEmpty(cookie)) {
 						connection.SetConnectionProperty("_persist_expires", "" + GetCookieExpiryMinutes(connection));
 						connection.SetConnectionProperty("_persist_cookie", cookie);
 					}
@@ -335,7 +335,7 @@ namespace ODataProvider{
 
 		public static long GetCookieExpiryMinutes(SharePointConnection2 connection) {
 			int minutes = GetSessionTimeoutMinutes(connection);
-			if (!StringHelper.GD(connection.GetConnectionProperty("SPCookie"))) {
+			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("SPCookie"))) {
 				minutes = connection.GetIntProperty("SPCookie", minutes);
 			}
 
@@ -345,7 +345,7 @@ namespace ODataProvider{
 
 		public static string GetCookieState(SharePointConnection2 connection) {
 			string result = "old";
-			if (!StringHelper.GD(connection.GetConnectionProperty("_persist_expires")) && !StringHelper.GD(connection.GetConnectionProperty("_persist_cookie"))) {
+			if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("_persist_expires")) && !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("_persist_cookie"))) {
 				long expires = Int64.Parse(connection.GetConnectionProperty("_persist_expires"));
 
 				long now = (long)Math.Floor(TimeSpan.FromTicks(DateTime.UtcNow.Ticks - new DateTime(1970, 01, 01).Ticks).TotalMinutes);
@@ -370,10 +370,10 @@ namespace ODataProvider{
 
 		public static bool ShouldApplyFilters(EvdeFen.Sql.IDataConnection connection, string url) {
 			string setting = connection.GetConnectionProperty("ApplyTransformations");
-			if (!StringHelper.GD(setting)) {
+			if (!StringHelper.IsNullOrEmpty(setting)) {
 				return ParseApplyTransformations(setting);
 			}
-			else if (!StringHelper.GD(connection.GetConnectionProperty("HTTPTestFile"))) {
+			else if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("HTTPTestFile"))) {
 				return ODataMetadataParser.CachedSupportsAggregate(connection.GetConnectionProperty("HTTPTestFile"));
 			}
 			else {
@@ -383,10 +383,10 @@ namespace ODataProvider{
 
 		public static bool ShouldApplyDefaults(EvdeFen.Sql.IDataConnection connection, string url) {
 			string setting = connection.GetConnectionProperty("ApplyTransformations");
-			if (!StringHelper.GD(setting)) {
+			if (!StringHelper.IsNullOrEmpty(setting)) {
 				return ParseApplyTransformations(setting);
 			}
-			else if (!StringHelper.GD(connection.GetConnectionProperty("HTTPTestFile"))) {
+			else if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("HTTPTestFile"))) {
 				return ODataMetadataParser.CachedSupportsGroupBy(connection.GetConnectionProperty("HTTPTestFile"));
 			}
 			else {
@@ -396,10 +396,10 @@ namespace ODataProvider{
 
 		public static bool ShouldApplySorts(EvdeFen.Sql.IDataConnection connection, string url) {
 			string setting = connection.GetConnectionProperty("ApplyTransformations");
-			if (!StringHelper.GD(setting)) {
+			if (!StringHelper.IsNullOrEmpty(setting)) {
 				return ParseApplyTransformations(setting);
 			}
-			else if (!StringHelper.GD(connection.GetConnectionProperty("HTTPTestFile"))) {
+			else if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("HTTPTestFile"))) {
 				return ODataMetadataParser.CachedSupportsSearch(connection.GetConnectionProperty("HTTPTestFile"));
 			}
 			else {
@@ -408,7 +408,7 @@ namespace ODataProvider{
 		}
 
 		public static string[] GetAggregationFormulas(EvdeFen.Sql.IDataConnection connection) {
-			var formulas = !StringHelper.GD(connection.GetConnectionProperty("AggregationFormulas")) ? StringHelper.Us(connection.GetConnectionProperty("AggregationFormulas"), true) : DefaultAggregationFormulas;
+			var formulas = !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("AggregationFormulas")) ? StringHelper.Us(connection.GetConnectionProperty("AggregationFormulas"), true) : DefaultAggregationFormulas;
 			return formulas;
 		}
 	}
@@ -442,10 +442,10 @@ namespace ODataProvider{
 				}
 			}
 
-			if (StringHelper.GD(ServiceUrl)) {
+			if (StringHelper.IsNullOrEmpty(ServiceUrl)) {
 				ServiceUrl = RequestData.GetValue("url");
 			}
-			if (StringHelper.GD(refTable)) {
+			if (StringHelper.IsNullOrEmpty(refTable)) {
 				throw new CompileException("500", "Unable to perform an association on [" + navProperty + "]. Could not identify a matching EntitySet to reference the existing entity from.");
 			}
 			string destinationUrl = UseResolver ? BuildTableUrl(ServiceUrl, refTable, args, ResolveSegments) : ServiceUrl + refTable;
@@ -480,7 +480,7 @@ namespace ODataProvider{
 			RequestData.AI("sourceid", sourceUrl + "(" + ODataFormatter.FormatLiteralOptions(fromKeyType, args.GetVariable("fromid"), version, "", convertToGmt, GetDateFormat(), GetDateTimeFormat(), GetDateTimeOffsetFormat(), "", true) + ")/");
 			RequestData.AI("destinationentityset", navProperty);
 			RequestData.AI("destinationid", destinationUrl + "(" + ODataFormatter.FormatLiteralOptions(toKeyType, args.GetVariable("toid"), version, "", convertToGmt, GetDateFormat(), GetDateTimeFormat(), GetDateTimeOffsetFormat(), "", true) + ")/");
-			if (!StringHelper.GD(args.GetVariable(""))) {
+			if (!StringHelper.IsNullOrEmpty(args.GetVariable(""))) {
 				RequestData.AI("method", args.GetVariable("").ToUpper());
 			}
 			else if (!isCollection) {

@@ -16,7 +16,7 @@ internal class OAuthBase : ODataRequestBuilder {
     ClientId = Connection.GetConnectionProperty("oauthclientid");
     ClientSecret = Connection.GetConnectionProperty("oauthclientsecret");
 
-    if(!StringHelper.GD(Connection.GetConnectionProperty("CallbackUrl"))) {
+    if(!StringHelper.IsNullOrEmpty(Connection.GetConnectionProperty("CallbackUrl"))) {
       CallbackUrl = Connection.GetConnectionProperty("CallbackUrl");
     }
   }
@@ -25,9 +25,9 @@ internal class OAuthBase : ODataRequestBuilder {
     RequestData.AI("version", OAuthVersion);
     RequestData.AI("OAuthAuthorizationUrl", AuthorizationUrl);
     RequestData.AI("OAuthAccessTokenUrl", AccessTokenUrl);
-    if(!StringHelper.GD(AzureResource)) {
+    if(!StringHelper.IsNullOrEmpty(AzureResource)) {
       RequestData.AI("oauthparam:resource", AzureResource);
-      if(!StringHelper.GD(AzureTenant)) {
+      if(!StringHelper.IsNullOrEmpty(AzureTenant)) {
         RequestData.AI("version", AzureTenant);
       }
     }
@@ -38,30 +38,30 @@ internal class OAuthBase : ODataRequestBuilder {
   protected internal void RequestAccessToken(CommandArguments args) {
     LoadSettings();
     GetDateTimeFormat();
-    if(!StringHelper.GD(args.GetVariable("granttype"))) {
+    if(!StringHelper.IsNullOrEmpty(args.GetVariable("granttype"))) {
       GrantType = args.GetVariable("granttype");
     }
 
     RequestData.AI("granttype", GrantType);
-    if(!StringHelper.GD(OAuthVersion)) {
-      if(OAuthVersion.Equals("1.0") && StringHelper.GD(RequestTokenUrl)) {
+    if(!StringHelper.IsNullOrEmpty(OAuthVersion)) {
+      if(OAuthVersion.Equals("1.0") && StringHelper.IsNullOrEmpty(RequestTokenUrl)) {
         throw LocalizedMessages.CreateError("GetOAuthAccessToken", "The OAuthRequestTokenURL must be specified when using OAuth version 1.0.");
       }
     }
 
-    if(StringHelper.GD(AccessTokenUrl)) {
+    if(StringHelper.IsNullOrEmpty(AccessTokenUrl)) {
       throw LocalizedMessages.CreateError("GetOAuthAccessToken", "The OAuthAccessTokenURL must be specified.");
     }
 
-    if("REFRESH".Equals(GrantType) && !StringHelper.GD(RefreshTokenUrl)) {
+    if("REFRESH".Equals(GrantType) && !StringHelper.IsNullOrEmpty(RefreshTokenUrl)) {
       RequestData.AI("OAuthAccessTokenUrl", RefreshTokenUrl);
     }
 
-    if(!StringHelper.EqualsIgnoreCase(GrantType, "PASSWORD") && (StringHelper.GD(ClientId) || StringHelper.GD(ClientSecret))) {
+    if(!StringHelper.EqualsIgnoreCase(GrantType, "PASSWORD") && (StringHelper.IsNullOrEmpty(ClientId) || StringHelper.IsNullOrEmpty(ClientSecret))) {
       throw LocalizedMessages.CreateError("GetOAuthAccessToken", "The OAuthClientId and OAuthClientSecret values must be specified.");
     }
 
-    if(!StringHelper.GD(args.GetVariable("authmode"))) {
+    if(!StringHelper.IsNullOrEmpty(args.GetVariable("authmode"))) {
       string authMode = args.GetVariable("authmode");
       if(authMode.ToLower().Equals("web")) {
         RequestData.AI("authmode", "Web");
@@ -71,15 +71,15 @@ internal class OAuthBase : ODataRequestBuilder {
       }
     }
 
-    if(!StringHelper.GD(Context.GetVariable("AuthToken"))) {
+    if(!StringHelper.IsNullOrEmpty(Context.GetVariable("AuthToken"))) {
       RequestData.AI("AuthToken", Context.GetVariable("AuthToken"));
     }
 
-    if(!StringHelper.GD(Context.GetVariable("AuthSecret"))) {
+    if(!StringHelper.IsNullOrEmpty(Context.GetVariable("AuthSecret"))) {
       RequestData.AI("AuthSecret", Context.GetVariable("AuthSecret"));
     }
 
-    if(!StringHelper.GD(Context.GetVariable("CallbackUrl"))) {
+    if(!StringHelper.IsNullOrEmpty(Context.GetVariable("CallbackUrl"))) {
       RequestData.AI("CallbackUrl", Context.GetVariable("CallbackUrl"));
     }
 

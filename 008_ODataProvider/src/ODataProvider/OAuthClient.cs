@@ -412,7 +412,7 @@ internal class OAuthClient
     /// </summary>
     private void AddParameter(string name, string value)
     {
-        bool skip = FindParameter(name, true) >= 0 || StringHelper.GD(value);
+        bool skip = FindParameter(name, true) >= 0 || StringHelper.IsNullOrEmpty(value);
         if (!skip)
         {
             this.parameters.Add((object)new TokenPair(name, value));
@@ -622,7 +622,7 @@ internal class OAuthClient
 
         // A form-encoded body is signed together with the query string; a body of any other
         // content type is not signed.
-        skip = StringHelper.GD(postBody) || StringHelper.GD(this.contentType);
+        skip = StringHelper.IsNullOrEmpty(postBody) || StringHelper.IsNullOrEmpty(this.contentType);
         if (!skip)
         {
             skip = !this.contentType.ToLower().Equals("application/x-www-form-urlencoded");
@@ -881,7 +881,7 @@ internal class OAuthClient
     /// </summary>
     private void ParseResponse(CompileException error, string response)
     {
-        bool skip = error == null || !StringHelper.GD(response);
+        bool skip = error == null || !StringHelper.IsNullOrEmpty(response);
         if (!skip)
         {
             throw error;
@@ -963,7 +963,7 @@ internal class OAuthClient
                     }
                     else
                     {
-                        skip = StringHelper.GD(field);
+                        skip = StringHelper.IsNullOrEmpty(field);
                         if (!skip)
                         {
                             pair.Add((object)field);
@@ -1084,7 +1084,7 @@ internal class OAuthClient
         }
 
         handler.SetListener(new NullRequestHandler());
-        skip = StringHelper.GD(postBody);
+        skip = StringHelper.IsNullOrEmpty(postBody);
         if (!skip)
         {
             handler.SetRequestBody(postBody);
@@ -1102,7 +1102,7 @@ internal class OAuthClient
             }
         }
 
-        skip = !StringHelper.GD(url);
+        skip = !StringHelper.IsNullOrEmpty(url);
         if (!skip)
         {
             throw OAuthMessages.CreateException("OAuthException", "No access token URL specified.", new object[0]);
@@ -1111,19 +1111,19 @@ internal class OAuthClient
         skip = !(oauthVersion == 1);
         if (!skip)
         {
-            skip = StringHelper.GD(code);
+            skip = StringHelper.IsNullOrEmpty(code);
             if (!skip)
             {
                 AddParameter("oauth_verifier", code);
             }
 
-            skip = !StringHelper.GD(this.clientId);
+            skip = !StringHelper.IsNullOrEmpty(this.clientId);
             if (!skip)
             {
                 throw OAuthMessages.CreateException("OAuthException", "No client Id specified in ClientId property.", new object[0]);
             }
 
-            skip = !StringHelper.GD(clientSecret);
+            skip = !StringHelper.IsNullOrEmpty(clientSecret);
             if (!skip)
             {
                 throw OAuthMessages.CreateException("OAuthException", "No client secret specified in ClientSecret property.", new object[0]);
@@ -1160,7 +1160,7 @@ internal class OAuthClient
                     skip = !(grantType == 0);
                     if (!skip)
                     {
-                        skip = !StringHelper.GD(code);
+                        skip = !StringHelper.IsNullOrEmpty(code);
                         if (!skip)
                         {
                             throw OAuthMessages.CreateException("OAuthException", "No AuthorizationCode specified.", new object[0]);
@@ -1199,7 +1199,7 @@ internal class OAuthClient
                         if (!skip)
                         {
                             AddParameter("code", code);
-                            skip = !StringHelper.GD(this.callbackUrl);
+                            skip = !StringHelper.IsNullOrEmpty(this.callbackUrl);
                             if (!skip)
                             {
                                 AddParameter("redirect_uri", "urn:ietf:wg:oauth:2.0:oob");
@@ -1211,7 +1211,7 @@ internal class OAuthClient
                         }
                         else
                         {
-                            skip = !StringHelper.GD(refreshToken);
+                            skip = !StringHelper.IsNullOrEmpty(refreshToken);
                             if (!skip)
                             {
                                 throw OAuthMessages.CreateException("OAuthException", "RefreshToken is required to refresh the access token.", new object[0]);
@@ -1354,7 +1354,7 @@ internal class OAuthClient
     public string AppendAuthentication(string method, string url)
     {
         CamlStringBuilder builder = new CamlStringBuilder();
-        bool skip = authorizationMode != 1 || StringHelper.GD(url);
+        bool skip = authorizationMode != 1 || StringHelper.IsNullOrEmpty(url);
         if (!skip)
         {
             builder.vQ(url);
@@ -1401,26 +1401,26 @@ internal class OAuthClient
 
     public void RequestRequestToken(string url)
     {
-        bool skip = !StringHelper.GD(this.clientId);
+        bool skip = !StringHelper.IsNullOrEmpty(this.clientId);
         if (!skip)
         {
             throw OAuthMessages.CreateException("OAuthException", "No client Id specified in ClientId property.", new object[0]);
         }
 
-        skip = !StringHelper.GD(clientSecret);
+        skip = !StringHelper.IsNullOrEmpty(clientSecret);
         if (!skip)
         {
             throw OAuthMessages.CreateException("OAuthException", "No client secret specified in ClientSecret property.", new object[0]);
         }
 
-        skip = !StringHelper.GD(url);
+        skip = !StringHelper.IsNullOrEmpty(url);
         if (!skip)
         {
             throw OAuthMessages.CreateException("OAuthException", "No request token URL specified.", new object[0]);
         }
 
         // An empty callback is sent as "oob" (out of band).
-        skip = !StringHelper.GD(this.callbackUrl);
+        skip = !StringHelper.IsNullOrEmpty(this.callbackUrl);
         if (!skip)
         {
             AddParameter("oauth_callback", "oob");
@@ -1452,7 +1452,7 @@ internal class OAuthClient
     /// </summary>
     public string BuildAuthorizationUrl(string url, NameValueStore extraParameters)
     {
-        bool skip = !StringHelper.GD(url);
+        bool skip = !StringHelper.IsNullOrEmpty(url);
         if (!skip)
         {
             throw OAuthMessages.CreateException("OAuthException", "No authorization URL specified.", new object[0]);
@@ -1485,7 +1485,7 @@ internal class OAuthClient
             skip = !(oauthVersion == 1);
             if (!skip)
             {
-                skip = !StringHelper.GD(accessToken);
+                skip = !StringHelper.IsNullOrEmpty(accessToken);
                 if (!skip)
                 {
                     throw OAuthMessages.CreateException("OAuthException", "No token specified in Token property.", new object[0]);
@@ -1499,7 +1499,7 @@ internal class OAuthClient
                 skip = !(oauthVersion == 2);
                 if (!skip)
                 {
-                    skip = !StringHelper.GD(clientId);
+                    skip = !StringHelper.IsNullOrEmpty(clientId);
                     if (!skip)
                     {
                         throw OAuthMessages.CreateException("OAuthException", "No client Id specified in ClientId property.", new object[0]);
@@ -1515,7 +1515,7 @@ internal class OAuthClient
 
                     AddParameter("client_id", clientId);
                     AddParameter("response_type", (grantType == 0) ? "code" : "token");
-                    skip = !StringHelper.GD(callbackUrl);
+                    skip = !StringHelper.IsNullOrEmpty(callbackUrl);
                     if (!skip)
                     {
                         AddParameter("redirect_uri", "urn:ietf:wg:oauth:2.0:oob");
@@ -1568,7 +1568,7 @@ internal class OAuthClient
         CamlStringBuilder body = new CamlStringBuilder();
         // Values are form-encoded here, but the names of the extra parameters below are added as
         // given.
-        body.vQ("grant_type=password&username=" + StringHelper.UrlEncode(user) + "&password=" + StringHelper.UrlEncode(password) + (StringHelper.GD(scope) ? "" : "&scope=" + StringHelper.UrlEncode(scope)));
+        body.vQ("grant_type=password&username=" + StringHelper.UrlEncode(user) + "&password=" + StringHelper.UrlEncode(password) + (StringHelper.IsNullOrEmpty(scope) ? "" : "&scope=" + StringHelper.UrlEncode(scope)));
         bool skip = !useBasicAuth;
         if (!skip)
         {
@@ -1576,13 +1576,13 @@ internal class OAuthClient
         }
         else
         {
-            skip = StringHelper.GD(this.clientId);
+            skip = StringHelper.IsNullOrEmpty(this.clientId);
             if (!skip)
             {
                 body.vQ("&client_id=").vQ(StringHelper.UrlEncode(this.clientId));
             }
 
-            skip = StringHelper.GD(clientSecret);
+            skip = StringHelper.IsNullOrEmpty(clientSecret);
             if (!skip)
             {
                 body.vQ("&client_secret=").vQ(StringHelper.UrlEncode(clientSecret));

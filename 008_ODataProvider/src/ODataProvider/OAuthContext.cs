@@ -181,7 +181,7 @@ namespace ODataProvider {
             if (value == null){
                 value = "";
             }
-            if (!StringHelper.GD(value)){
+            if (!StringHelper.IsNullOrEmpty(value)){
                 value = value.ToUpper();
                 if (value.Equals("HMAC-SHA1")){
                     signMethod = 0;
@@ -618,7 +618,7 @@ namespace ODataProvider {
             context.SetGrantType(settings.GetVariable("grant_type"));
             context.SetPostData(settings.GetVariable("post_data"));
             context.SetParameters(StringHelper.UZ(settings.GetVariables(), "param:*"));
-            if (!StringHelper.GD(settings.GetVariable("state"))){
+            if (!StringHelper.IsNullOrEmpty(settings.GetVariable("state"))){
                 context.GetParameters().s("state", settings.GetVariable("state"));
             }
             context.SetAuthorizeUrl(settings.GetVariable("authorize_url"));
@@ -676,7 +676,7 @@ namespace ODataProvider {
             context.SetGrantType(parameters.GetValue("grant_type"));
             context.SetPostData(parameters.GetValue("post_data"));
             context.SetParameters(StringHelper.UZ(parameters, "param:*"));
-            if (!StringHelper.GD(parameters.GetValue("state"))){
+            if (!StringHelper.IsNullOrEmpty(parameters.GetValue("state"))){
                 context.GetParameters().s("state", parameters.GetValue("state"));
             }
             context.SetAuthorizeUrl(parameters.GetValue("authorize_url"));
@@ -849,7 +849,7 @@ namespace ODataProvider {
             string result = message;
             if (language.Equals(Localizer.C)){
                 string translated = translations.e(message);
-                if (!StringHelper.GD(translated)){
+                if (!StringHelper.IsNullOrEmpty(translated)){
                     result = translated;
                 }
             }

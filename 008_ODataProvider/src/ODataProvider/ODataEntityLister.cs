@@ -24,7 +24,7 @@ namespace ODataProvider {
       useSimpleNames = Connection.GetBoolProperty("UseSimpleNames", false);
 
       entityBaseUrl = RequestData.GetValue("url");
-      if (!StringHelper.GD(entityBaseUrl) && !entityBaseUrl.EndsWith("/")) {
+      if (!StringHelper.IsNullOrEmpty(entityBaseUrl) && !entityBaseUrl.EndsWith("/")) {
         entityBaseUrl += "/";
       }
 
@@ -32,7 +32,7 @@ namespace ODataProvider {
 
       // Asks the server for a CSRF token only when one is required and none is stored on the
       // connection yet.
-      if (UseCsrfToken && StringHelper.GD(Connection.GetConnectionProperty("_sapcsrftoken"))) {
+      if (UseCsrfToken && StringHelper.IsNullOrEmpty(Connection.GetConnectionProperty("_sapcsrftoken"))) {
         RequestData.AddValue("header:name", "X-CSRF-Token");
         RequestData.AddValue("header:value", "Fetch");
       }
@@ -54,20 +54,20 @@ namespace ODataProvider {
     public virtual void RegisterEntity(BuilderState row) {
       string dataFormat = Connection.GetConnectionProperty("DataFormat");
       // Only the first row with a content type sets it, and only when DataFormat is empty or AUTO.
-      if (StringHelper.GD(contentType) && !StringHelper.GD(row.GetValue("contenttype")) && (StringHelper.GD(dataFormat) || StringHelper.EqualsIgnoreCase(dataFormat, "AUTO"))) {
+      if (StringHelper.IsNullOrEmpty(contentType) && !StringHelper.IsNullOrEmpty(row.GetValue("contenttype")) && (StringHelper.IsNullOrEmpty(dataFormat) || StringHelper.EqualsIgnoreCase(dataFormat, "AUTO"))) {
         contentType = row.GetValue("contenttype");
       }
 
       string kind = row.GetValue("kind");
       string name = row.GetValue("name");
       string title = row.GetValue("title");
-      if (StringHelper.GD(title)) {
+      if (StringHelper.IsNullOrEmpty(title)) {
         title = name;
       }
 
       // Only EntitySet and Singleton kinds become tables. Duplicate titles are skipped, but the
       // list records names, so this check only catches titles that equal a stored name.
-      if (!seenNames.Contains(title) && !StringHelper.GD(kind) && (kind.Equals("EntitySet") || kind.Equals("Singleton"))) {
+      if (!seenNames.Contains(title) && !StringHelper.IsNullOrEmpty(kind) && (kind.Equals("EntitySet") || kind.Equals("Singleton"))) {
         if (useSimpleNames) {
           row.AI("TableName", ODataRequestBuilder.TruncateToMaxLength(StringHelper.bf(title)));
         } else {
@@ -78,14 +78,14 @@ namespace ODataProvider {
         string href = row.GetValue("href");
         // When the row has no href, it is built from the base URL, which ends in a slash whenever
         // it is not empty.
-        if (StringHelper.GD(href)) {
+        if (StringHelper.IsNullOrEmpty(href)) {
           href = entityBaseUrl + StringHelper.UrlEncode(name);
         }
         Context.SetProperty("other:TableHref", href);
         Context.SetProperty("other:TableKind", row.GetValue("kind"));
         Context.SetProperty("other:ContentType", contentType);
 
-        if (allowResourceUrl && !StringHelper.GD(row.GetValue("href")) && Connection.GetConnectionProperty("Url").Contains(row.GetValue("href"))) {
+        if (allowResourceUrl && !StringHelper.IsNullOrEmpty(row.GetValue("href")) && Connection.GetConnectionProperty("Url").Contains(row.GetValue("href"))) {
           Context.SetProperty("other:IsResourceURL", "true");
           Context.SetProperty("Description", "The ResourceUrl table.");
         } else {
@@ -98,10 +98,10 @@ namespace ODataProvider {
 
       // Service URL and table feed data are stored on the connection from every row, whether or
       // not the row became a table.
-      if (!StringHelper.GD(row.GetValue("_odataserviceurl"))) {
+      if (!StringHelper.IsNullOrEmpty(row.GetValue("_odataserviceurl"))) {
         Connection.SetConnectionProperty("_odataserviceurl", row.GetValue("odata:_odataserviceurl"));
       }
-      if (!StringHelper.GD(row.GetValue("_odatatablefeeddata"))) {
+      if (!StringHelper.IsNullOrEmpty(row.GetValue("_odatatablefeeddata"))) {
         Connection.SetConnectionProperty("_odatatablefeeddata", row.GetValue("odata:_odatatablefeeddata"));
       }
 

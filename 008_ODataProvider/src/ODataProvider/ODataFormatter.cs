@@ -59,7 +59,7 @@ namespace ODataProvider
 		{
 			if (type.Equals("Edm.DateTime"))
 			{
-				if (StringHelper.GD(customDateFormat))
+				if (StringHelper.IsNullOrEmpty(customDateFormat))
 					value = dateParser.s(value).F().Z(dateTimeFormat);
 				else
 					value = dateParser.s(value).k(dateTimeFormat, false, System.Globalization.CultureInfo.InvariantCulture, customDateFormat);
@@ -82,7 +82,7 @@ namespace ODataProvider
 			{
 				ColumnMetadata odataProperty = properties.e((string)itr.DS());
 
-				if (!StringHelper.GD(requestType) && requestType.Equals("update") && odataProperty.IsKey == true)
+				if (!StringHelper.IsNullOrEmpty(requestType) && requestType.Equals("update") && odataProperty.IsKey == true)
 					continue; //For updates, do not send the ID in the request for consistency with ADO.NET Data Services Framework
 
 				props.vQ(BuildXmlProperty(odataProperty, "      ", dateFormat, dateTimeFormat, dateTimeOffsetFormat, odataVersion, customDateFormat));
@@ -95,9 +95,9 @@ namespace ODataProvider
 
 			string entryBody =
 				(slash + "<entry xmlns:d=\"" + _namespace + (odataVersion >= 4 ? "/data" : "") + "\" xmlns:m=\"" + _namespace + "/metadata\"  xmlns=\"http://www.w3.org/2005/Atom\">\r\n" +
-					(!StringHelper.GD(entry) ? slash + "  <id>" + entry + "</id>\r\n" : "") +
-					(StringHelper.GD(resourceType) ? "" : slash + "  <category scheme=\"" + _namespace + "/scheme\" term=\"" + StringHelper.EscapeXml(resourceNamespace + "." + resourceType) + "\" />\r\n") +
-					(!StringHelper.GD(entryEditLink) ? entryEditLink + "\r\n" : "") +
+					(!StringHelper.IsNullOrEmpty(entry) ? slash + "  <id>" + entry + "</id>\r\n" : "") +
+					(StringHelper.IsNullOrEmpty(resourceType) ? "" : slash + "  <category scheme=\"" + _namespace + "/scheme\" term=\"" + StringHelper.EscapeXml(resourceNamespace + "." + resourceType) + "\" />\r\n") +
+					(!StringHelper.IsNullOrEmpty(entryEditLink) ? entryEditLink + "\r\n" : "") +
 					slash + "  <content type=\"application/xml\">\r\n" +
 					slash + "    <m:properties>\r\n" +
 					props.ToString() +
@@ -120,7 +120,7 @@ namespace ODataProvider
 				{
 					ColumnMetadata prop = odataProperty.NavigationTargets.e((string)itr.DS());
 					string p = BuildXmlProperty(prop, spaces + "  ", dateFormat, dateTimeFormat, dateTimeOffsetFormat, odataVersion, customDateTimeFormat);
-					if (!StringHelper.GD(p))
+					if (!StringHelper.IsNullOrEmpty(p))
 						ret.vQ(p);
 				}
 				ret.vQ(spaces + "</d:" + odataProperty.InternalColumnName + ">\r\n");
@@ -160,18 +160,18 @@ namespace ODataProvider
 
 			if (!omitProps)
 			{
-				if ((odataVersion >= 4) && !StringHelper.GD(resourceType))
+				if ((odataVersion >= 4) && !StringHelper.IsNullOrEmpty(resourceType))
 					v = slash + "  \"@odata.type\": " + StringHelper.QuoteJson("#" + resourceNamespace + "." + resourceType);
 				else
 				{
-					if ((odataVersion >= 3) && !StringHelper.GD(resourceType))
+					if ((odataVersion >= 3) && !StringHelper.IsNullOrEmpty(resourceType))
 						v = slash + "  \"odata.type\": " + StringHelper.QuoteJson(resourceNamespace + "." + resourceType);
 				}
 			}
 
 			props.vQ(v);
 
-			if (!StringHelper.GD(entry))
+			if (!StringHelper.IsNullOrEmpty(entry))
 			{
 				props.vQ((props.X() > 0 ? "," : "") + "\r\n" + slash + "  \"@odata.id\": " + StringHelper.QuoteJson(entry));
 			}
@@ -181,14 +181,14 @@ namespace ODataProvider
 			{
 				ColumnMetadata odataProperty = properties.e((string)itr.DS());
 
-				if (!StringHelper.GD(requestType) && requestType.Equals("update") && odataProperty.IsKey == true)
+				if (!StringHelper.IsNullOrEmpty(requestType) && requestType.Equals("update") && odataProperty.IsKey == true)
 					continue; //For updates, do not send the ID in the request for consistency with ADO.NET Data Services Framework
 
 				props.vQ((props.X() > 0 ? "," : "") + "\r\n");
 				props.vQ(BuildJsonProperty(odataProperty, slash + "  ", dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateFormat, odataVersion));
 			}
 
-			string entryBody = "{\r\n" + props.ToString() + ((!StringHelper.GD(odataMetadata) && props.X() > 0) ? ",\r\n" : "") + (StringHelper.GD(odataMetadata) ? "" : odataMetadata) + "\r\n" + slash + "}";
+			string entryBody = "{\r\n" + props.ToString() + ((!StringHelper.IsNullOrEmpty(odataMetadata) && props.X() > 0) ? ",\r\n" : "") + (StringHelper.IsNullOrEmpty(odataMetadata) ? "" : odataMetadata) + "\r\n" + slash + "}";
 
 			return entryBody;
 		}
@@ -205,7 +205,7 @@ namespace ODataProvider
 				{
 					ColumnMetadata prop = odataProperty.NavigationTargets.e((string)itr.DS());
 					string p = BuildJsonProperty(prop, spaces + "  ", dateFormat, dateTimeFormat, dateTimeOffsetFormat, customDateTimeFormat, odataVersion);
-					if (!StringHelper.GD(p))
+					if (!StringHelper.IsNullOrEmpty(p))
 						ret.vQ((i > 0 ? ",\r\n" : "") + p);
 				}
 
@@ -255,7 +255,7 @@ namespace ODataProvider
 				ret.vQ(indent ? (spaces + StringHelper.QuoteJson(odataProperty.InternalColumnName) + ": ") : "");
 				ret.vQ(tmpCombined.X() == 0 ? "null" : "[" + tmpCombined.ToString() + "]");
 			}
-			else if (!((StringHelper.GD(odataProperty.Caption) || odataProperty.InternalDataType.StartsWith("Edm.")) && (
+			else if (!((StringHelper.IsNullOrEmpty(odataProperty.Caption) || odataProperty.InternalDataType.StartsWith("Edm.")) && (
 				!odataProperty.InternalDataType.Equals("Edm.String") &&
 				!odataProperty.InternalDataType.Equals("Edm.Binary") &&
 				!odataProperty.InternalDataType.Equals("Edm.Duration") &&
@@ -272,7 +272,7 @@ namespace ODataProvider
 			)))
 			{
 				bool isnotstringmember = (odataVersion >= 4 && (!odataProperty.InternalDataType.Equals("Edm.Byte") && !odataProperty.InternalDataType.Equals("Edm.SByte") && !odataProperty.InternalDataType.Equals("Edm.Int16") && !odataProperty.InternalDataType.Equals("Edm.Int32") && !odataProperty.InternalDataType.Equals("Edm.Int64") && !odataProperty.InternalDataType.Equals("Edm.Single") && !odataProperty.InternalDataType.Equals("Edm.Double") && !odataProperty.InternalDataType.Equals("Edm.Decimal"))) || (odataProperty.Caption.Equals("NaN") || odataProperty.Caption.Equals("INF") || odataProperty.Caption.Equals("-INF")) || (odataVersion <= 3 && (!odataProperty.InternalDataType.Equals("Edm.Int16") && !odataProperty.InternalDataType.Equals("Edm.Int32")));
-				if (!isnotstringmember && StringHelper.GD(odataProperty.Caption))
+				if (!isnotstringmember && StringHelper.IsNullOrEmpty(odataProperty.Caption))
 					odataProperty.Caption = "null";
 
 				ret.vQ((indent ? (spaces + StringHelper.QuoteJson(odataProperty.InternalColumnName) + ": ") : "") + StringHelper.sx(odataProperty.Caption, isnotstringmember));
@@ -317,7 +317,7 @@ namespace ODataProvider
 
 				ret = tmpCombined.ToString();
 			}
-			else if (!((StringHelper.GD(odataProperty.Caption) || odataProperty.InternalDataType.StartsWith("Edm.")) && (
+			else if (!((StringHelper.IsNullOrEmpty(odataProperty.Caption) || odataProperty.InternalDataType.StartsWith("Edm.")) && (
 				!odataProperty.InternalDataType.Equals("Edm.String") &&
 				!odataProperty.InternalDataType.Equals("") &&
 				!odataProperty.InternalDataType.Equals("Edm.Binary") &&
@@ -360,28 +360,28 @@ namespace ODataProvider
 		{
 			type = type.ToLower();
 			if (type.IndexOf("edm.") > 0) type = TextHelper.Substring(type, type.IndexOf("edm."));
-			if ((type.Equals("edm.datetime") || type.Equals("edm.date") || type.Equals("edm.datetimeoffset")) && !StringHelper.GD(value) && value.Length <= 10 && value.IndexOf(':') == -1)
+			if ((type.Equals("edm.datetime") || type.Equals("edm.date") || type.Equals("edm.datetimeoffset")) && !StringHelper.IsNullOrEmpty(value) && value.Length <= 10 && value.IndexOf(':') == -1)
 				isKey = true;
 
 			if (value == null)
 				value = "null";
-			else if (!StringHelper.GD(paramPrefix))
+			else if (!StringHelper.IsNullOrEmpty(paramPrefix))
 				value = paramPrefix + "'" + value + "'";
 			else if (odataVersion >= 4)
 			{
 				if (type.Equals("edm.date"))
 				{
-					if (!StringHelper.GD(value))
+					if (!StringHelper.IsNullOrEmpty(value))
 						value = dateParser.xJ(value, isKey).F().xf(dateFormat, useUTC);
 				}
 				else if (type.Equals("edm.datetimeoffset"))
 				{
-					if (!StringHelper.GD(value))
+					if (!StringHelper.IsNullOrEmpty(value))
 						value = dateParser.xJ(value, isKey).xf(dateTimeOffsetFormat, useUTC);
 				}
 				else if (type.Equals("edm.timeofday"))
 				{
-					if (!StringHelper.GD(value))
+					if (!StringHelper.IsNullOrEmpty(value))
 						value = dateParser.s(value).Z("");
 				}
 				else if (type.Equals("edm.binary"))
@@ -409,9 +409,9 @@ namespace ODataProvider
 
 				if (type.Equals("edm.datetime"))
 				{
-					if (!StringHelper.GD(value))
+					if (!StringHelper.IsNullOrEmpty(value))
 					{
-						if (StringHelper.GD(customDateTimeFormat))
+						if (StringHelper.IsNullOrEmpty(customDateTimeFormat))
 							value = "datetime'" + dateParser.xJ(value, isKey).F().xf(dateTimeFormat, useUTC) + "'";
 						else
 							value = "datetime'" + dateParser.xJ(value, isKey).k(dateTimeFormat, useUTC, System.Globalization.CultureInfo.InvariantCulture, customDateTimeFormat) + "'";
@@ -419,12 +419,12 @@ namespace ODataProvider
 				}
 				else if (type.Equals("edm.datetimeoffset"))
 				{
-					if (!StringHelper.GD(value))
+					if (!StringHelper.IsNullOrEmpty(value))
 						value = "datetimeoffset'" + dateParser.xJ(value, isKey).xf(dateTimeOffsetFormat, useUTC) + "'";
 				}
 				else if (type.Equals("edm.time"))
 				{
-					if (!StringHelper.GD(value))
+					if (!StringHelper.IsNullOrEmpty(value))
 						value = "time'" + dateParser.s(value).Z("") + "'";
 				}
 				else if (type.Equals("edm.guid"))
@@ -466,7 +466,7 @@ namespace ODataProvider
 			if (value == null)
 				value = "null";
 
-			if (!StringHelper.GD(paramPrefix) && value.StartsWith(paramPrefix + "'"))
+			if (!StringHelper.IsNullOrEmpty(paramPrefix) && value.StartsWith(paramPrefix + "'"))
 				value = TextHelper.Substring(value, value.IndexOf(paramPrefix) + paramPrefix.Length + 1, value.Length - 1);
 			else if (odataVersion >= 4)
 			{

@@ -24,7 +24,7 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 		NavigationAsViews=Connection.GetBoolProperty("NavigationPropertiesAsViews",NavigationAsViews);SupportsExpand=Connection.GetBoolProperty("SupportsExpand",SupportsExpand);if(!NavigationAsViews)NavigationAsViews=Connection.GetBoolProperty("NavigationProperitesAsViews",false);
 		// The table is looked up only when a name is given and either views or resource URLs are
 		// enabled.
-		if(!(StringHelper.GD(TableName)||(!NavigationAsViews&&!allowResourceUrl)))table=ColumnProvider.Y(args,args.GetVariable("tablename"),true);operation=new SessionOperation();isNavigationTable=false;
+		if(!(StringHelper.IsNullOrEmpty(TableName)||(!NavigationAsViews&&!allowResourceUrl)))table=ColumnProvider.Y(args,args.GetVariable("tablename"),true);operation=new SessionOperation();isNavigationTable=false;
 		if(table!=null&&(StringHelper.EqualsIgnoreCase(table.GetExtraInfo("other:TableKind"),"navigation_set")||StringHelper.EqualsIgnoreCase(table.GetExtraInfo("other:TableKind"),"navigation_single"))) {
 			// The parent name is the segment before the last one in the href. For example,
 			// "x/Orders/Items" first becomes "x/Orders" and then "Orders".
@@ -34,31 +34,31 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 			if(allowResourceUrl) {RequestData.AI("_odataserviceurl",Connection.GetConnectionProperty("_odataserviceurl"));isResourceUrl=table!=null&&StringHelper.ToBool(table.GetExtraInfo("other:IsResourceURL"),false);if(isResourceUrl)RequestData.AI("_odatatablefeeddata",Connection.GetConnectionProperty("_odatatablefeeddata"));else RequestData.Remove("_odatatablefeeddata");}
 			args.CallWithInput(operation,RequestData);
 		}
-		columnSize=Connection.GetConnectionProperty("ColumnSize");defaultColumnSize=Connection.GetConnectionProperty("DefaultColumnSize");if(!StringHelper.GD(TableName))LoadTableRenames();
+		columnSize=Connection.GetConnectionProperty("ColumnSize");defaultColumnSize=Connection.GetConnectionProperty("DefaultColumnSize");if(!StringHelper.IsNullOrEmpty(TableName))LoadTableRenames();
 		// Errors while gathering real-name renames are ignored, and the schema is still built
 		// without them.
 		try {tables=Connection.GetTables(Context.GetVariable("catalogname"),Context.GetVariable("schemaname"),null);
 		foreach(EvdeFen.Sql.TableInfo current in tables) { tableInfo=current;
-			if(!(StringHelper.GD(tableInfo.GetExtraInfo("other:TableRealName"))||StringHelper.EqualsIgnoreCase(tableInfo.GetExtraInfo("other:TableRealName"),tableInfo.GetTableName())))ColumnRenames.O(tableInfo.GetExtraInfo("other:TableRealName"),tableInfo.GetTableName());
+			if(!(StringHelper.IsNullOrEmpty(tableInfo.GetExtraInfo("other:TableRealName"))||StringHelper.EqualsIgnoreCase(tableInfo.GetExtraInfo("other:TableRealName"),tableInfo.GetTableName())))ColumnRenames.O(tableInfo.GetExtraInfo("other:TableRealName"),tableInfo.GetTableName());
 		}
 		} catch(System.Exception) { }
 		Context.GetWorkItem().SetReadOnly(true);model=operation.GetSession();
 		// With no navigation or relation name, all entity sets are described. With both, the named
 		// entity type is described. With only a relation name, that entity set is described.
 		// Navigation tables skip the last two branches.
-		if(StringHelper.GD(NavigationName) && StringHelper.GD(RelationName))ProcessEntitySets(model, args);
-		else if(!(isNavigationTable||StringHelper.GD(NavigationName)||StringHelper.GD(RelationName)))ProcessEntity(model, args, NavigationName, RelationName, null);
-		else if(!(isNavigationTable||StringHelper.GD(RelationName)))ProcessEntitySet(model, args, RelationName);
+		if(StringHelper.IsNullOrEmpty(NavigationName) && StringHelper.IsNullOrEmpty(RelationName))ProcessEntitySets(model, args);
+		else if(!(isNavigationTable||StringHelper.IsNullOrEmpty(NavigationName)||StringHelper.IsNullOrEmpty(RelationName)))ProcessEntity(model, args, NavigationName, RelationName, null);
+		else if(!(isNavigationTable||StringHelper.IsNullOrEmpty(RelationName)))ProcessEntitySet(model, args, RelationName);
 		if(NavigationAsViews)BuildEntityColumns(model, args);
 		// The detected version is stored only the first time, while the property is still empty.
-		if(StringHelper.GD(Connection.GetConnectionProperty("_DetectedODataVersion")))Connection.SetConnectionProperty("_DetectedODataVersion", ""+(model.Rank));
+		if(StringHelper.IsNullOrEmpty(Connection.GetConnectionProperty("_DetectedODataVersion")))Connection.SetConnectionProperty("_DetectedODataVersion", ""+(model.Rank));
 	}
 	private void LoadTableRenames() {
 		try {EvdeFen.Sql.TableInfo[] tables=Connection.GetTables(Connection.GetCatalogName(),Connection.GetSchemaName(),null);
 		foreach(EvdeFen.Sql.TableInfo table in tables) {
 				string href=table.GetExtraInfo("other:TableHref");
 			
-				if(!StringHelper.GD(href)) {
+				if(!StringHelper.IsNullOrEmpty(href)) {
 					// Trims one trailing slash, then keeps the last path segment. For example,
 					// "svc/Lists/Items/" becomes "Items", which maps to the exposed table name.
 					if(href.LastIndexOf('/')==href.Length-1)href=TextHelper.Substring(href,0,href.Length-1);
@@ -126,7 +126,7 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 	/// own columns. Only the first item that resolves the base path is used.
 	/// </summary>
 	protected internal virtual void AddColumns(QueryNode model, CommandArguments args, string entitySet, TableSchema schema, MetadataCache cache, ColumnInfo3 entitySetInfo, string entityName) {
-			if(!(StringHelper.GD(schema.Path))) {
+			if(!(StringHelper.IsNullOrEmpty(schema.Path))) {
 				foreach(MetadataCache item in model.Items) {
 					TableSchema baseSchema=ODataRequestBuilder.ResolveEntityDefinition(item, schema.Path);
 					if(baseSchema!=null) {
@@ -162,7 +162,7 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 					viewName=ODataRequestBuilder.TruncateToMaxLength(useSimpleNames?StringHelper.bf(viewName):viewName);ValueList<ColumnMetadata> columns=new ValueList<ColumnMetadata>();
 					// Inherited columns of the target type are collected before its own
 					// properties.
-					TableSchema target=FindEntityType(model,relation,!StringHelper.GD(relation.Category)?relation.Category:entitySet.Parent.Description);if(target==null)continue;CollectNestedColumns(columns, model,entitySet.Name, target, null, "", "", true, viewName, new StringDictionary<string, bool>(), target.Name);
+					TableSchema target=FindEntityType(model,relation,!StringHelper.IsNullOrEmpty(relation.Category)?relation.Category:entitySet.Parent.Description);if(target==null)continue;CollectNestedColumns(columns, model,entitySet.Name, target, null, "", "", true, viewName, new StringDictionary<string, bool>(), target.Name);
 					foreach(SortInfo property in target.Columns)AddNestedProperty(columns, model, entitySet.Name, target, property, "", "", true, viewName, new StringDictionary<string, bool>(), target.Name);
 					// Parent link columns are added only for entity sets that are not hidden.
 					if(!entitySet.IsHidden)AddNavigationLinks(model, entitySet.Name, target, viewName, columns, entitySet.Parent);
@@ -177,7 +177,7 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 	protected internal void AddNavigationLinks(QueryNode model, string parentSet, TableSchema target, string viewName, ValueList<ColumnMetadata> columns, TableSchema parent) {
 		// Base-type links are added before the parent's own properties, and only the first cache
 		// holding the base path is used.
-		if(!(StringHelper.GD(parent.Path)))foreach(MetadataCache cache in model.Items) {
+		if(!(StringHelper.IsNullOrEmpty(parent.Path)))foreach(MetadataCache cache in model.Items) {
 				if(cache.Entities.ContainsKey(parent.Path)) {AddNavigationLinks(model, parentSet, target, viewName, columns, cache.Entities.e(parent.Path));break;}
 			}
 		
@@ -204,7 +204,7 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 		}
 	}
 	protected internal void CollectNestedColumns(ValueList<ColumnMetadata> columns, QueryNode model, string entitySet, TableSchema schema, SortInfo property, string prefix, string typePrefix, bool checkVisited, string tableName, StringDictionary<string, bool> visited, string entityName) {
-		if(!(StringHelper.GD(schema.Path)))foreach(MetadataCache cache in model.Items) {
+		if(!(StringHelper.IsNullOrEmpty(schema.Path)))foreach(MetadataCache cache in model.Items) {
 				TableSchema baseSchema=ODataRequestBuilder.ResolveEntityDefinition(cache, schema.Path);
 				if(baseSchema!=null) {CollectNestedColumns(columns, model, entitySet, baseSchema, null, "", "", checkVisited, tableName, visited, entityName);foreach(SortInfo baseProperty in baseSchema.Columns)AddNestedProperty(columns, model, entitySet, baseSchema, baseProperty, "", "", checkVisited, tableName, visited, entityName);break;}
 			}
@@ -259,20 +259,20 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 		column.IsRequired=property.IsKey;
 		column.Position=property.Limit;
 		column.Index=property.Offset;
-		column.EntityName=!StringHelper.GD(entityName) ? StripNamespace(entityName) : (StripNamespace(schema.Name));
+		column.EntityName=!StringHelper.IsNullOrEmpty(entityName) ? StripNamespace(entityName) : (StripNamespace(schema.Name));
 		column.SchemaNamespace=schema.Description;
 		column.ChildColumns=property.Children;
 		if(property.Target != null&&property.Target is Int32ColumnDefinition)column.IsEnumeration=true;
 		// Relation lookup applies only to flattened nested properties, that is, when the prefix is
 		// non-empty.
-		if(!StringHelper.GD(prefix)) {
+		if(!StringHelper.IsNullOrEmpty(prefix)) {
 			for(int relationIndex=0;relationIndex<schema.Relations.r();relationIndex++) {
 				SortableEntry relation=schema.Relations.K(relationIndex); 
 				if(relation.Children == null) continue;
 				for(int partIndex=0;partIndex<relation.Children.r();partIndex++) {
 					QueryPart part=relation.Children.K(partIndex);
 					string text=part.Text;
-					if(!StringHelper.GD(text)&&text.Equals(column.InternalColumnName)&&!(part.Namespace.Equals(column.Alias)&&part.Prefix.Equals(column.Name))) {
+					if(!StringHelper.IsNullOrEmpty(text)&&text.Equals(column.InternalColumnName)&&!(part.Namespace.Equals(column.Alias)&&part.Prefix.Equals(column.Name))) {
 						ResponseEnvelope envelope = part.Request;
 						string referencedSet = null;string associationName = null; foreach(NameValueEntry entry in envelope.Entries)if(entry.Source.Equals(part.Namespace)) {associationName = entry.Name;break;}
 						// The scan stops at the first item that knows the association, or at once
@@ -297,7 +297,7 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 						}
 						break;
 					}
-					if(!(StringHelper.GD(part.Name)||!column.InternalColumnName.Equals(part.Name))) {
+					if(!(StringHelper.IsNullOrEmpty(part.Name)||!column.InternalColumnName.Equals(part.Name))) {
 						ColumnInfo3 targetSet=FindEntitySet(model, relation, schema.Description);
 						if(targetSet!=null) {
 							column.Reference="["+targetSet.Name+"].["+part.Path+"]";if(column.Remarks.Length > 0) {
@@ -335,14 +335,14 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 		// The relation label is tried first, then the entity set's attribute for this navigation
 		// name. Only the attribute path or FindEntitySet set resolved. A label alone leaves
 		// resolved false, so FindEntitySet is still tried and can replace it.
-		if(StringHelper.GD(column.NavigationEntitySet)&&entitySetInfo!=null&&entitySetInfo.Attributes.ContainsKey(relation.SortName)) {
+		if(StringHelper.IsNullOrEmpty(column.NavigationEntitySet)&&entitySetInfo!=null&&entitySetInfo.Attributes.ContainsKey(relation.SortName)) {
 			column.NavigationEntitySet=entitySetInfo.Attributes.e(relation.SortName);
-			if(!StringHelper.GD(column.NavigationEntitySet)){resolved = true;}
+			if(!StringHelper.IsNullOrEmpty(column.NavigationEntitySet)){resolved = true;}
 		}
 		column.EntityName=StripNamespace(schema.Name);
 		column.SchemaNamespace=schema.Description;
 		column.IsCollection=relation.IsSelected;
-		if(StringHelper.GD(column.NavigationEntitySet) || !resolved) {
+		if(StringHelper.IsNullOrEmpty(column.NavigationEntitySet) || !resolved) {
 			ColumnInfo3 targetSet=FindEntitySet(model, relation, column.SchemaNamespace);
 			if(targetSet!=null) {
 				column.NavigationEntitySet=targetSet.Name;
@@ -351,14 +351,14 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 		}
 		// The reference table is set only for a resolved set. SaveColumnMetadata writes NOTEXPOSED
 		// as the child table when a set name exists but was not resolved.
-		if(!StringHelper.GD(column.NavigationEntitySet)&&resolved) {
+		if(!StringHelper.IsNullOrEmpty(column.NavigationEntitySet)&&resolved) {
 			column.NavigationReferenceTable=column.NavigationEntitySet;
 		}
 		columns.Add(column);
 	}
 	private ColumnInfo3 FindEntitySet(QueryNode model, SortableEntry relation, string schemaNamespace) {
 			ColumnInfo3 result = null;
-			if(result == null && !StringHelper.GD(relation.Description)) {
+			if(result == null && !StringHelper.IsNullOrEmpty(relation.Description)) {
 				string typeName=relation.Description;
 				// A qualified type is split at its last dot. For example, "A.B.Order" gives
 				// namespace "A.B" and type "Order", which overrides the namespace passed in.
@@ -392,7 +392,7 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 		}
 	private TableSchema FindEntityType(QueryNode model, SortableEntry relation, string schemaNamespace) {
 			TableSchema result = null;
-			if(!StringHelper.GD(relation.Description)) {
+			if(!StringHelper.IsNullOrEmpty(relation.Description)) {
 				string typeName=relation.Description;
 				if(relation.Description.IndexOf('.') > 0) {schemaNamespace=TextHelper.Substring(typeName, 0, typeName.LastIndexOf('.'));typeName=TextHelper.Substring(typeName, typeName.LastIndexOf('.')+1);}
 				foreach(MetadataCache cache in model.Items) {
@@ -438,9 +438,9 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 	/// applies, or "" when that is empty.
 	/// </summary>
 	private string GetColumnSize(string dataType, string overrideSize, string defaultSize, string maxLength) {
-		string size=StringHelper.GD(defaultSize)?"":defaultSize;
-		if(!StringHelper.GD(overrideSize))size=overrideSize;
-		else if(!StringHelper.GD(maxLength)&&StringHelper.Gk(maxLength))size=maxLength;
+		string size=StringHelper.IsNullOrEmpty(defaultSize)?"":defaultSize;
+		if(!StringHelper.IsNullOrEmpty(overrideSize))size=overrideSize;
+		else if(!StringHelper.IsNullOrEmpty(maxLength)&&StringHelper.Gk(maxLength))size=maxLength;
 		else if(dataType.EndsWith("Edm.Time")||dataType.EndsWith("Edm.TimeOfDay"))size="60";
 		else if(dataType.EndsWith("Edm.Guid"))size="36";
 		string result;
@@ -451,7 +451,7 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 		string pseudoColumns=Connection.GetConnectionProperty("pseudocolumns");
 		// Pseudo columns are published only when the pseudocolumns property contains "*". Each one
 		// is skipped when an entity column already uses its name.
-		if(!StringHelper.GD(pseudoColumns))
+		if(!StringHelper.IsNullOrEmpty(pseudoColumns))
 		if(pseudoColumns.Contains("*")) {
 			if(!UsedNames.Contains("filter")) {ColumnMetadata column=CreatePseudoColumn("Filter", entityName, schemaNamespace);column.Description=GetDescription("An optional custom filter that can be used instead of the one generated from the Query. Only used when selecting data.");column.IsPseudoColumn=true;column.TableName=ResolveTableName(column.Alias=entitySet);UsedNames.Add("filter");SaveColumnMetadata(column);}
 			if(!UsedNames.Contains("directurl")) {ColumnMetadata column=CreatePseudoColumn("DirectURL", entityName, schemaNamespace);column.Description=GetDescription("A direct URL to get data from. Overrides all other inputs and gets data from this URL during a SELECT.");column.IsPseudoColumn=true;column.TableName=ResolveTableName(column.Alias=entitySet);UsedNames.Add("directurl");SaveColumnMetadata(column);}
@@ -524,13 +524,13 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 		Context.SetProperty("other:internaldatatype",column.InternalDataType);
 		if(column.IsInternalKey)Context.SetProperty("other:internalkey","true");
 		if(column.IsNavigation)Context.SetProperty("other:isnavigation","true");
-		if(!StringHelper.GD(column.NavigationEntitySet))
+		if(!StringHelper.IsNullOrEmpty(column.NavigationEntitySet))
 		Context.SetProperty("other:navigationentityset",column.NavigationEntitySet);
-		if(!StringHelper.GD(column.NavigationReferenceTable)) {
+		if(!StringHelper.IsNullOrEmpty(column.NavigationReferenceTable)) {
 			Context.SetProperty("other:navgationreftable",column.NavigationReferenceTable);
 			Context.SetProperty("other:childtable",column.NavigationReferenceTable);
 		}
-		else if(!StringHelper.GD(column.NavigationEntitySet)) {
+		else if(!StringHelper.IsNullOrEmpty(column.NavigationEntitySet)) {
 			Context.SetProperty("other:childtable","NOTEXPOSED");
 		}
 		// Written for any value other than "false", including the set names stored by
@@ -541,9 +541,9 @@ class ODataMetadataBuilder : ODataRequestBuilder, ConnectionCommandBase {
 		if(column.IsCollection)Context.SetProperty("other:iscollection","true");
 		if(column.IsPseudoColumn)Context.SetProperty("ispseudocolumn","true");
 		if(column.L)Context.SetProperty("other:reflectvalue","true");
-		if(!StringHelper.GD(column.ParentEntitySet))
+		if(!StringHelper.IsNullOrEmpty(column.ParentEntitySet))
 		Context.SetProperty("other:parententityset",column.ParentEntitySet);
-		if(!StringHelper.GD(column.Remarks))
+		if(!StringHelper.IsNullOrEmpty(column.Remarks))
 		Context.SetProperty("other:navproperty",column.Remarks);
 		Context.PushResult();
 	}

@@ -27,7 +27,7 @@ namespace ODataProvider
 		{
 			base.Context=arguments;
 			string url=arguments.GetVariable("url");
-			if(!StringHelper.GD(arguments.GetVariable("")))
+			if(!StringHelper.IsNullOrEmpty(arguments.GetVariable("")))
 			{
 				url=arguments.GetVariable("");
 			}
@@ -119,13 +119,13 @@ namespace ODataProvider
 		}
 		public static string GetCachedVersion(string url)
 		{
-			if(!(StringHelper.GD(url)||url.EndsWith("/")))
+			if(!(StringHelper.IsNullOrEmpty(url)||url.EndsWith("/")))
 			{
 				url+="/";
 			}
 			else
 			{
-				if(StringHelper.GD(url))
+				if(StringHelper.IsNullOrEmpty(url))
 				{
 					return "-1.0";
 				}
@@ -134,13 +134,13 @@ namespace ODataProvider
 		}
 		public static bool CachedSupportsAggregate(string url)
 		{
-			if(!(StringHelper.GD(url)||url.EndsWith("/")))
+			if(!(StringHelper.IsNullOrEmpty(url)||url.EndsWith("/")))
 			{
 				url+="/";
 			}
 			else
 			{
-				if(StringHelper.GD(url))
+				if(StringHelper.IsNullOrEmpty(url))
 				{
 					return false;
 				}
@@ -149,13 +149,13 @@ namespace ODataProvider
 		}
 		public static bool CachedSupportsGroupBy(string url)
 		{
-			if(!(StringHelper.GD(url)||url.EndsWith("/")))
+			if(!(StringHelper.IsNullOrEmpty(url)||url.EndsWith("/")))
 			{
 				url+="/";
 			}
 			else
 			{
-				if(StringHelper.GD(url))
+				if(StringHelper.IsNullOrEmpty(url))
 				{
 					return false;
 				}
@@ -164,13 +164,13 @@ namespace ODataProvider
 		}
 		public static bool CachedSupportsSearch(string url)
 		{
-			if(!(StringHelper.GD(url)||url.EndsWith("/")))
+			if(!(StringHelper.IsNullOrEmpty(url)||url.EndsWith("/")))
 			{
 				url+="/";
 			}
 			else
 			{
-				if(StringHelper.GD(url))
+				if(StringHelper.IsNullOrEmpty(url))
 				{
 					return false;
 				}
@@ -232,7 +232,7 @@ namespace ODataProvider
 						entity.Relations.Sort(new SortableEntry());
 						foreach(SortableEntry relation in entity.Relations)
 						{
-							if(!(StringHelper.GD(relation.Notes)||(relation.Children!=null&&relation.Children.r()!=0)))
+							if(!(StringHelper.IsNullOrEmpty(relation.Notes)||(relation.Children!=null&&relation.Children.r()!=0)))
 							{
 								foreach(MetadataCache other in metadata.Items)
 								{
@@ -363,7 +363,7 @@ namespace ODataProvider
 		}
 		private string ResolveAlias(string name)
 		{
-			if(!(StringHelper.GD(name)||StringHelper.GD(currentSchema.Namespace)||StringHelper.GD(currentSchema.ServiceVersion))&&name.StartsWith(currentSchema.ServiceVersion+"."))
+			if(!(StringHelper.IsNullOrEmpty(name)||StringHelper.IsNullOrEmpty(currentSchema.Namespace)||StringHelper.IsNullOrEmpty(currentSchema.ServiceVersion))&&name.StartsWith(currentSchema.ServiceVersion+"."))
 			{
 				string original=name;
 				name=currentSchema.Namespace+"."+TextHelper.Substring(original,currentSchema.ServiceVersion.Length+1);
@@ -411,7 +411,7 @@ namespace ODataProvider
 					if(StringHelper.EqualsIgnoreCase(elementPath,"/edmx"))
 					{
 						string version=Reader.ParseValue("Version");
-						if(!StringHelper.GD(version)&&version.Equals("4.0"))
+						if(!StringHelper.IsNullOrEmpty(version)&&version.Equals("4.0"))
 						{
 							ODataVersion=4;
 							WriteLog(8,"Set detected ODataVersion based on $metadata to: "+ODataVersion);
@@ -423,11 +423,11 @@ namespace ODataProvider
 						double maxVersion=-1;
 						string dataServiceVersionText=Reader.ParseValue("DataServiceVersion");
 						string maxVersionText=Reader.ParseValue("MaxDataServiceVersion");
-						if(!StringHelper.GD(dataServiceVersionText))
+						if(!StringHelper.IsNullOrEmpty(dataServiceVersionText))
 						{
 							dataServiceVersion=StringHelper.R(dataServiceVersionText,dataServiceVersion,CultureInfo.InvariantCulture);
 						}
-						if(!StringHelper.GD(maxVersionText))
+						if(!StringHelper.IsNullOrEmpty(maxVersionText))
 						{
 							maxVersion=StringHelper.R(maxVersionText,maxVersion,CultureInfo.InvariantCulture);
 						}
@@ -492,7 +492,7 @@ namespace ODataProvider
 						function.Name=Reader.ParseValue("Name");
 						function.IsSystem=elementName.Equals("Action");
 						string isBound=Reader.ParseValue("IsBound");
-						if(!StringHelper.GD(isBound))
+						if(!StringHelper.IsNullOrEmpty(isBound))
 						{
 							function.IsReadOnly=StringHelper.ToBool(isBound,function.IsView);
 						}
@@ -531,30 +531,30 @@ namespace ODataProvider
 							currentSchema.Functions.Add(function);
 						}
 						function.IsTemporary=true;
-						if(StringHelper.GD(function.Catalog))
+						if(StringHelper.IsNullOrEmpty(function.Catalog))
 						{
 							function.Catalog=Reader.ParseValue("ReturnType");
 						}
-						if(StringHelper.GD(function.Description))
+						if(StringHelper.IsNullOrEmpty(function.Description))
 						{
 							function.Description=Reader.ParseValue("EntitySet");
 						}
-						if(StringHelper.GD(function.Path))
+						if(StringHelper.IsNullOrEmpty(function.Path))
 						{
 							function.Path=Reader.ParseValue("EntitySetPath");
 						}
 						string isBindable=Reader.ParseValue("IsBindable");
 						string isComposable=Reader.ParseValue("IsComposable");
 						string isSideEffecting=Reader.ParseValue("IsSideEffecting");
-						if(!StringHelper.GD(isBindable))
+						if(!StringHelper.IsNullOrEmpty(isBindable))
 						{
 							function.IsView=StringHelper.ToBool(isBindable,function.IsView);
 						}
-						if(!StringHelper.GD(isComposable))
+						if(!StringHelper.IsNullOrEmpty(isComposable))
 						{
 							function.IsHidden=StringHelper.ToBool(isComposable,function.IsHidden);
 						}
-						if(!StringHelper.GD(isSideEffecting))
+						if(!StringHelper.IsNullOrEmpty(isSideEffecting))
 						{
 							function.IsSystem=StringHelper.ToBool(isSideEffecting,function.IsSystem);
 						}
@@ -580,23 +580,23 @@ namespace ODataProvider
 						string precision=Reader.ParseValue("Precision");
 						string scale=Reader.ParseValue("Scale");
 						string srid=Reader.ParseValue("SRID");
-						if(!StringHelper.GD(maxLength))
+						if(!StringHelper.IsNullOrEmpty(maxLength))
 						{
 							parameter.Precision=StringHelper.ToInt(maxLength);
 						}
-						if(!StringHelper.GD(nullable))
+						if(!StringHelper.IsNullOrEmpty(nullable))
 						{
 							parameter.IsKey=StringHelper.ToBool(nullable,parameter.IsKey);
 						}
-						if(!StringHelper.GD(precision)&&StringHelper.WO(precision))
+						if(!StringHelper.IsNullOrEmpty(precision)&&StringHelper.WO(precision))
 						{
 							parameter.Scale=StringHelper.ToInt(precision);
 						}
-						if(!StringHelper.GD(scale)&&StringHelper.WO(scale))
+						if(!StringHelper.IsNullOrEmpty(scale)&&StringHelper.WO(scale))
 						{
 							parameter.MaxLength=StringHelper.ToInt(scale);
 						}
-						if(!StringHelper.GD(srid))
+						if(!StringHelper.IsNullOrEmpty(srid))
 						{
 							parameter.Position=StringHelper.ToInt(srid);
 						}
@@ -652,11 +652,11 @@ namespace ODataProvider
 							property.Name=ODataFormatter.NormalizeEdmType(Reader.ParseValue("Type"));
 							property.Ascending=StringHelper.ToBool(Reader.ParseValue("Nullable"),true);
 							property.Prefix=Reader.ParseValue("MaxLength");
-							if(!StringHelper.GD(Reader.ParseValue("Scale"))&&StringHelper.WO(Reader.ParseValue("Scale")))
+							if(!StringHelper.IsNullOrEmpty(Reader.ParseValue("Scale"))&&StringHelper.WO(Reader.ParseValue("Scale")))
 							{
 								property.Limit=StringHelper.ToInt(Reader.ParseValue("Scale"),property.Limit);
 							}
-							if(!StringHelper.GD(Reader.ParseValue("Precision"))&&StringHelper.WO(Reader.ParseValue("Precision")))
+							if(!StringHelper.IsNullOrEmpty(Reader.ParseValue("Precision"))&&StringHelper.WO(Reader.ParseValue("Precision")))
 							{
 								property.Offset=StringHelper.ToInt(Reader.ParseValue("Precision"),property.Offset);
 							}
@@ -725,7 +725,7 @@ namespace ODataProvider
 							navigation.SortName=Reader.ParseValue("Name");
 							if(ODataVersion >= 4)
 							{
-								if(!StringHelper.GD(Reader.ParseValue("containstarget")))
+								if(!StringHelper.IsNullOrEmpty(Reader.ParseValue("containstarget")))
 								{
 									navigation.IsHidden=StringHelper.ToBool(Reader.ParseValue("containstarget"),false);
 								}
@@ -778,11 +778,11 @@ namespace ODataProvider
 							enumType.Name=Reader.ParseValue("Name");
 							string isFlags=Reader.ParseValue("IsFlags");
 							string underlyingType=Reader.ParseValue("UnderlyingType");
-							if(!StringHelper.GD(isFlags))
+							if(!StringHelper.IsNullOrEmpty(isFlags))
 							{
 								enumType.IsNullable=StringHelper.ToBool(isFlags,false);
 							}
-							if(!StringHelper.GD(underlyingType))
+							if(!StringHelper.IsNullOrEmpty(underlyingType))
 							{
 								enumType.TypeName=underlyingType;
 							}
@@ -814,7 +814,7 @@ namespace ODataProvider
 			try
 			{
 				elementName=StripPrefix(elementName);
-				if(getAnnotations&&elementName.Equals("EnumMember")&&!StringHelper.GD(annotationValue)&&StringHelper.EqualsIgnoreCase(elementPath,"/edmx/dataservices/schema/entitytype/property/annotation/enummember"))
+				if(getAnnotations&&elementName.Equals("EnumMember")&&!StringHelper.IsNullOrEmpty(annotationValue)&&StringHelper.EqualsIgnoreCase(elementPath,"/edmx/dataservices/schema/entitytype/property/annotation/enummember"))
 				{
 					OptionGroup annotation=currentEntity.Columns.s().Children.s();
 					if(annotation.Names==null)
@@ -823,7 +823,7 @@ namespace ODataProvider
 					}
 					annotation.Names.Add(annotationValue);
 				}
-				else if(getAnnotations&&elementName.Equals("String")&&!StringHelper.GD(annotationValue))
+				else if(getAnnotations&&elementName.Equals("String")&&!StringHelper.IsNullOrEmpty(annotationValue))
 				{
 					if(StringHelper.EqualsIgnoreCase(elementPath,"/edmx/dataservices/schema/entitytype/property/annotation/string"))
 					{
@@ -900,7 +900,7 @@ namespace ODataProvider
 		private void ApplyComplexType(TableDefinition complexType,SortInfo property,TableSchema entity)
 		{
 			property.Target=complexType;
-			if(!StringHelper.GD(complexType.Alias))
+			if(!StringHelper.IsNullOrEmpty(complexType.Alias))
 			{
 				TableDefinition baseType=null;
 				foreach(MetadataCache schema in metadata.Items)

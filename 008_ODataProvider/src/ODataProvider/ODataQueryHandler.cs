@@ -51,7 +51,7 @@ namespace ODataProvider {
         Options = new ODataQueryTranslator();
       }
 
-      if ( StringHelper.GD( ServiceUrl ) ) {
+      if ( StringHelper.IsNullOrEmpty( ServiceUrl ) ) {
         ServiceUrl = RequestData.GetValue( "url" );
       }
 
@@ -73,7 +73,7 @@ namespace ODataProvider {
       EvdeFen.Sql.TableInfo table = ColumnProvider.Y( args, parser.GetSelect().GetTableName(), true );
       string entitySet = null;
 
-      if ( StringHelper.GD( this.BaseUrl ) ) {
+      if ( StringHelper.IsNullOrEmpty( this.BaseUrl ) ) {
         RequestData.AI( "entityset", entitySet = table.GetTableName() );
       } else {
         RequestData.AI( "entityset", entitySet = this.BaseUrl );
@@ -95,14 +95,14 @@ namespace ODataProvider {
       string kind = "Collection";
       bool parentIsSingle = false;
       if ( !isNavigation ) {
-        kind = StringHelper.GD( table.GetExtraInfo( "other:TableKind" ) ) || "EntitySet".Equals( table.GetExtraInfo( "other:TableKind" ) ) ? "EntitySet" : "Singleton";
+        kind = StringHelper.IsNullOrEmpty( table.GetExtraInfo( "other:TableKind" ) ) || "EntitySet".Equals( table.GetExtraInfo( "other:TableKind" ) ) ? "EntitySet" : "Singleton";
         RequestData.AI( "parentType", kind );
       }
 
       bool urlResolved = false;
       bool resolvedFromParent = false;
       RequestData.AI( "urltype", "search" );
-      if ( !StringHelper.GD( args.GetVariable( "id" ) ) && UseIdUrl ) {
+      if ( !StringHelper.IsNullOrEmpty( args.GetVariable( "id" ) ) && UseIdUrl ) {
         RequestData.AI( "url", args.GetVariable( "id" ) );
         RequestData.AI( "urltype", "id" );
         urlResolved = true;
@@ -146,7 +146,7 @@ namespace ODataProvider {
       if ( StringHelper.EqualsIgnoreCase( countOption, "CountOnly" ) ) {
         IncludeSelect = false;
         ApplyOrderBy = ApplySkip = ApplyTop = false;
-        if ( !StringHelper.GD( expandClause ) ) {
+        if ( !StringHelper.IsNullOrEmpty( expandClause ) ) {
           expandClause = "";
         }
       }
@@ -169,7 +169,7 @@ namespace ODataProvider {
       bool singlePage = false;
       // The expand URL replaces the search URL only when there is no $apply clause, filtering is
       // on, an expand clause exists and no table href base overrides the URL.
-      bool useExpandUrl = StringHelper.GD( computeClause ) && ApplyFilter && !StringHelper.GD( expandClause ) && StringHelper.GD( TableHrefBase ) && ( "search".Equals( RequestData.GetValue( "urltype" ) ) );
+      bool useExpandUrl = StringHelper.IsNullOrEmpty( computeClause ) && ApplyFilter && !StringHelper.IsNullOrEmpty( expandClause ) && StringHelper.IsNullOrEmpty( TableHrefBase ) && ( "search".Equals( RequestData.GetValue( "urltype" ) ) );
 
       // With client-side paging, each page asks for PageSize rows (default 1000) starting at
       // SkipCount, which begins at zero.
@@ -180,7 +180,7 @@ namespace ODataProvider {
           pagingByOffset = true;
           // With no continuation token, the provider is given the page size and a first token, and
           // this call returns without sending a request.
-          if ( StringHelper.GD( args.GetVariable( "rows@next" ) ) ) {
+          if ( StringHelper.IsNullOrEmpty( args.GetVariable( "rows@next" ) ) ) {
             if ( singlePage ) {
               ( ( ITokenReceiver )pageProvider ).m( true );
             } else {
@@ -205,11 +205,11 @@ namespace ODataProvider {
         }
       }
 
-      if ( !StringHelper.GD( args.GetVariable( "directurl" ) ) ) {
+      if ( !StringHelper.IsNullOrEmpty( args.GetVariable( "directurl" ) ) ) {
         RequestData.AI( "directurl", args.GetVariable( "directurl" ) );
         RequestData.AI( "url", args.GetVariable( "directurl" ) );
         RequestData.AI( "urltype", "direct" );
-        if ( !StringHelper.GD( args.GetVariable( "urltype" ) ) ) {
+        if ( !StringHelper.IsNullOrEmpty( args.GetVariable( "urltype" ) ) ) {
           RequestData.AI( "urltype", args.GetVariable( "urltype" ) );
         }
 
@@ -218,7 +218,7 @@ namespace ODataProvider {
 
       // A continuation token is used here only when the provider is not an offset-based token
       // receiver, which handles its own tokens above.
-      if ( !StringHelper.GD( args.GetVariable( "rows@next" ) ) && !( pageProvider is ITokenReceiver && !singlePage ) ) {
+      if ( !StringHelper.IsNullOrEmpty( args.GetVariable( "rows@next" ) ) && !( pageProvider is ITokenReceiver && !singlePage ) ) {
         string nextToken = args.GetVariable( "rows@next" );
         pageNumber = 0;
         if ( rowLimit > 0 ) {
@@ -277,7 +277,7 @@ namespace ODataProvider {
 
       // Query options are built only when no direct URL has been set, since a direct URL already
       // carries its own options.
-      if ( StringHelper.GD( RequestData.GetValue( "directurl" ) ) ) {
+      if ( StringHelper.IsNullOrEmpty( RequestData.GetValue( "directurl" ) ) ) {
         string selectList = Options.GetComputeClause();
         if ( rowLimit > 0 ) {
           if ( ApplyTop ) {
@@ -305,7 +305,7 @@ namespace ODataProvider {
         // With an explicit select list, key columns are appended so each returned row can still be
         // identified; navigation keys are added only on the side (root or child) that matches how
         // the URL was resolved.
-        if ( !StringHelper.GD( selectList ) && ( selectList.IndexOf( '*' ) == -1 ) ) {
+        if ( !StringHelper.IsNullOrEmpty( selectList ) && ( selectList.IndexOf( '*' ) == -1 ) ) {
           foreach ( EvdeFen.Sql.ColumnInfo keyColumn in keyColumns ) {
             string sourceName = ODataRequestBuilder.GetColumnSourceName( keyColumn );
             if ( selectList.IndexOf( sourceName ) == -1 && ( !isNavigation ||
@@ -318,7 +318,7 @@ namespace ODataProvider {
 
         // With an $apply clause, select and filter are left out because the apply clause carries
         // them.
-        if ( !StringHelper.GD( computeClause ) ) {
+        if ( !StringHelper.IsNullOrEmpty( computeClause ) ) {
           IncludeSelect = false;
           ApplyFilter = false;
         }
@@ -340,7 +340,7 @@ namespace ODataProvider {
         RequestData.AI( "filter", ( ApplyFilter ? Options.GetFilterClause() : "" ) );
         RequestData.AI( "apply", computeClause );
         // Order is still sent with an $apply clause even when ordering is otherwise off.
-        RequestData.AI( "orderby", ( ApplyOrderBy || !StringHelper.GD( computeClause ) ? Options.GetSelectClause() : "" ) );
+        RequestData.AI( "orderby", ( ApplyOrderBy || !StringHelper.IsNullOrEmpty( computeClause ) ? Options.GetSelectClause() : "" ) );
         if ( countOption.Equals( "CountOnly" ) ) {
           UseClientSidePaging = false;
         }
@@ -348,12 +348,12 @@ namespace ODataProvider {
         RequestData.AI( "count", countOption );
       }
 
-      if ( !StringHelper.GD( args.GetVariable( "QueryOptions" ) ) ) {
+      if ( !StringHelper.IsNullOrEmpty( args.GetVariable( "QueryOptions" ) ) ) {
         RequestData.AI( "customqueryoptions", args.GetVariable( "QueryOptions" ) );
       }
 
       // A configured table href is used only when no other step has resolved the URL.
-      if ( !( urlResolved || StringHelper.GD( this.TableHref ) ) ) {
+      if ( !( urlResolved || StringHelper.IsNullOrEmpty( this.TableHref ) ) ) {
         RequestData.AI( "tablehref", this.TableHref );
         RequestData.AI( "url", TableHrefBase );
         RequestData.AI( "urltype", UrlTypeOverride );
@@ -361,7 +361,7 @@ namespace ODataProvider {
         string tableHref = table.GetExtraInfo( "other:TableHref" );
 
         if ( isNavigation ) {
-          if ( StringHelper.GD( RequestData.GetValue( "apply" ) ) ) {
+          if ( StringHelper.IsNullOrEmpty( RequestData.GetValue( "apply" ) ) ) {
             if ( StringHelper.EqualsIgnoreCase( table.GetExtraInfo( "other:TableKind" ), "navigation_set" ) ) {
               RequestData.AI( "kind", "EntitySet" );
             } else {
@@ -386,7 +386,7 @@ namespace ODataProvider {
               tableHref = TextHelper.Substring( tableHref, 0, tableHref.LastIndexOf( '/' ) );
             }
           } else {
-            if ( !StringHelper.GD( tableHref ) ) {
+            if ( !StringHelper.IsNullOrEmpty( tableHref ) ) {
               this.PushedNavigationName = TextHelper.Substring( tableHref, tableHref.LastIndexOf( '/' ) + 1 );
               tableHref = TextHelper.Substring( tableHref, 0, tableHref.LastIndexOf( "/" ) );
             }
@@ -395,9 +395,9 @@ namespace ODataProvider {
           RequestData.AI( "kind", table.GetExtraInfo( "other:TableKind" ) );
         }
 
-        if ( StringHelper.GD( tableHref ) ) {
+        if ( StringHelper.IsNullOrEmpty( tableHref ) ) {
           tableHref = args.GetVariable( "tablehref" );
-          if ( StringHelper.GD( tableHref ) ) {
+          if ( StringHelper.IsNullOrEmpty( tableHref ) ) {
             // When neither the table nor the arguments give a href, it is built from the service
             // URL and the table name.
             tableHref = ServiceUrl + StringHelper.UrlEncode( parser.GetSelect().GetTableName() );
@@ -410,7 +410,7 @@ namespace ODataProvider {
             RequestData.AI( "urltype", "entityhref" );
             RequestData.AI( "tablename", parser.GetSelect().GetTableName() );
 
-            if ( !StringHelper.GD( relativeUrl ) ) {
+            if ( !StringHelper.IsNullOrEmpty( relativeUrl ) ) {
               if ( !relativeUrl.ToLower().StartsWith( "http://" ) && !relativeUrl.ToLower().StartsWith( "https://" ) ) {
                 int slashIndex = tableHref.LastIndexOf( "/" );
                 // This compares against Length + 1, which LastIndexOf can never return, so the
@@ -433,7 +433,7 @@ namespace ODataProvider {
 
       LoadDateTimeColumns( table );
 
-      if ( !StringHelper.GD( ParentType ) ) {
+      if ( !StringHelper.IsNullOrEmpty( ParentType ) ) {
         RequestData.AI( "parenttype", ParentType );
       }
 
@@ -454,7 +454,7 @@ namespace ODataProvider {
       // A keep-paging link from the first page overrides normal next-link handling and is turned
       // into an absolute or offset token here.
       if ( keepPaging ) {
-        if ( !( StringHelper.GD( nextLink ) || nextLink.StartsWith( "http" ) ) ) {
+        if ( !( StringHelper.IsNullOrEmpty( nextLink ) || nextLink.StartsWith( "http" ) ) ) {
           if ( nextLink.StartsWith( "rabbithole=" ) ) {
             nextLink = ResolveChainedLinks( ServiceUrl, nextLink );
           } else if ( nextLink.Equals( "cdataoffset" ) ) {
@@ -467,7 +467,7 @@ namespace ODataProvider {
         }
 
         if ( pageProvider is ITokenReceiver ) {
-          if ( !singlePage && !StringHelper.GD( nextLink ) && nextLink.StartsWith( "rabbithole=" ) ) {
+          if ( !singlePage && !StringHelper.IsNullOrEmpty( nextLink ) && nextLink.StartsWith( "rabbithole=" ) ) {
             FollowPendingLinks();
           }
 
@@ -475,9 +475,9 @@ namespace ODataProvider {
         } else {
           ( ( ILinkSink )pageProvider ).Ln( nextLink );
         }
-      } else if ( !StringHelper.GD( pagingToken ) && pagingByOffset ) {
+      } else if ( !StringHelper.IsNullOrEmpty( pagingToken ) && pagingByOffset ) {
         if ( pageProvider is ITokenReceiver ) {
-          if ( !singlePage && !StringHelper.GD( nextLink ) && nextLink.StartsWith( "rabbithole=" ) ) {
+          if ( !singlePage && !StringHelper.IsNullOrEmpty( nextLink ) && nextLink.StartsWith( "rabbithole=" ) ) {
             FollowPendingLinks();
           }
 
@@ -497,14 +497,14 @@ namespace ODataProvider {
     /// </summary>
     void FollowPendingLinks() {
       while ( true ) {
-        if ( StringHelper.GD( nextLink ) ) {
+        if ( StringHelper.IsNullOrEmpty( nextLink ) ) {
           break;
         }
 
         string url = ApplyDirectUrl( nextLink );
         nextLink = "";
 
-        if ( StringHelper.GD( pendingLink ) ) {
+        if ( StringHelper.IsNullOrEmpty( pendingLink ) ) {
           break;
         }
 
@@ -514,7 +514,7 @@ namespace ODataProvider {
 
         Context.CallWithCallback( ( ConnectionCommandBase )new UrlTypeOperation(), RequestData, ( ScriptSource )this );
         // When the request gave no new next link, the rest of the chain becomes the next link.
-        if ( StringHelper.GD( nextLink ) ) { nextLink = pendingLink; }
+        if ( StringHelper.IsNullOrEmpty( nextLink ) ) { nextLink = pendingLink; }
       }
     }
 
@@ -557,14 +557,14 @@ namespace ODataProvider {
 
       foreach ( EvdeFen.Sql.ColumnInfo column in columns ) {
         if ( isNavigation && column.GetIsKey() ) {
-          if ( !StringHelper.GD( column.GetExtraInfo( "other:internalcolumnname" ) ) && !StringHelper.GD( column.GetExtraInfo( "other:parententityset" ) ) ) {
+          if ( !StringHelper.IsNullOrEmpty( column.GetExtraInfo( "other:internalcolumnname" ) ) && !StringHelper.IsNullOrEmpty( column.GetExtraInfo( "other:parententityset" ) ) ) {
             state.SetValueAt( "elementmap:path", column.GetExtraInfo( "other:internalcolumnname" ), mapIndex );
             state.SetValueAt( "elementmap:name", column.GetColumnName(), mapIndex++ );
           }
         } else {
           if ( StringHelper.ToBool( column.GetExtraInfo( "other:iscollection" ), false ) ) {
             string name = column.GetColumnName();
-            if ( !StringHelper.GD( column.GetExtraInfo( "other:internalcolumnname" ) ) ) {
+            if ( !StringHelper.IsNullOrEmpty( column.GetExtraInfo( "other:internalcolumnname" ) ) ) {
               name = column.GetExtraInfo( "other:internalcolumnname" );
             }
             collections.vQ( ( collections.X() > 0 ? "," : "" ) + name );
@@ -590,7 +590,7 @@ namespace ODataProvider {
       string tableHref = table.GetExtraInfo( "other:TableHref" );
       string entitySet = TextHelper.Substring( tableHref, tableHref.LastIndexOf( '/' ) + 1 );
       string parentName = null;
-      if ( !StringHelper.GD( table.GetExtraInfo( "other:TableParentName" ) ) ) {
+      if ( !StringHelper.IsNullOrEmpty( table.GetExtraInfo( "other:TableParentName" ) ) ) {
         parentName = table.GetExtraInfo( "other:TableParentName" );
       } else {
         // With no parent name given, the segment before the last one of the href is used, e.g.
@@ -606,7 +606,7 @@ namespace ODataProvider {
         UseIdUrl = false;
         string url = BuildKeyPredicate( keyValues, ColumnProvider.Y( args, parentName, false ), GetODataVersionNumber(), false, args.GetVariables(), "" );
 
-        if ( !StringHelper.GD( url ) ) {
+        if ( !StringHelper.IsNullOrEmpty( url ) ) {
           CollectKeyValues( columns, this.ColumnMap, args.GetVariables() );
 
           UseIdUrl = useIdUrl;
@@ -637,7 +637,7 @@ namespace ODataProvider {
       foreach ( EvdeFen.Sql.ColumnInfo column in columns ) {
         if ( column.GetIsKey() && ODataRequestBuilder.IsRootEntity( column ) ) {
           string value = state.GetValue( column.GetColumnName() );
-          if ( !StringHelper.GD( value ) ) {
+          if ( !StringHelper.IsNullOrEmpty( value ) ) {
             values.O( column.GetColumnName(), value );
           }
         }
@@ -646,12 +646,12 @@ namespace ODataProvider {
 
     static void CollectReflectedValues( EvdeFen.Sql.ColumnInfo[] columns, string infoName, CommandArguments args, EvdeFen.Sql.SqlConditionNode criteria, StringDictionary<string, string> values ) {
       foreach ( EvdeFen.Sql.ColumnInfo column in columns ) {
-        if ( !StringHelper.GD( column.GetExtraInfo( infoName ) ) && StringHelper.ToBool( column.GetExtraInfo( infoName ), false ) ) {
+        if ( !StringHelper.IsNullOrEmpty( column.GetExtraInfo( infoName ) ) && StringHelper.ToBool( column.GetExtraInfo( infoName ), false ) ) {
           if ( args.GetVariable( column.GetColumnName() ) != null ) {
             values.O( column.GetColumnName(), args.GetVariable( column.GetColumnName() ) );
           } else if ( criteria != null ) {
             string value = ColumnProvider.te( criteria, column.GetColumnName() );
-            if ( !StringHelper.GD( value ) ) {
+            if ( !StringHelper.IsNullOrEmpty( value ) ) {
               values.O( column.GetColumnName(), value );
             }
           }
@@ -660,7 +660,7 @@ namespace ODataProvider {
     }
 
     protected internal virtual void LoadDateTimeColumns( EvdeFen.Sql.TableInfo table ) {
-      if ( !StringHelper.GD( ConvertToTimezone ) ) {
+      if ( !StringHelper.IsNullOrEmpty( ConvertToTimezone ) ) {
         ColumnResolver resolver = ColumnProvider.B( Context, table.GetCatalogName(), table.GetSchemaName(), table.GetTableName() );
         for ( int i = 0; i < resolver.e(); i++ ) {
           EvdeFen.Sql.ColumnInfo column = resolver.e( i );
@@ -699,12 +699,12 @@ namespace ODataProvider {
 
       pagingToken = nextLink;
 
-      if ( isFirstResult && !StringHelper.GD( result.GetValue( "meta:keeppaging" ) ) ) {
+      if ( isFirstResult && !StringHelper.IsNullOrEmpty( result.GetValue( "meta:keeppaging" ) ) ) {
         keepPaging = true;
         nextLink = result.GetValue( "meta:keeppaging" );
       } else {
         // The next link is recomputed unless a link is already set and no chain is pending.
-        if ( !( !StringHelper.GD( nextLink ) && StringHelper.GD( pendingLink ) ) && result.IsReadOnly() ) {
+        if ( !( !StringHelper.IsNullOrEmpty( nextLink ) && StringHelper.IsNullOrEmpty( pendingLink ) ) && result.IsReadOnly() ) {
           EventQueue entries = ( EventQueue )result.GetEntries();
 
           if ( UseNextLinkTemplate ) {
@@ -712,23 +712,23 @@ namespace ODataProvider {
           } else {
             if ( result.GetColumnMap().ContainsKey( "meta:nextpage" ) ) {
               string nextPage = result.GetValue( "meta:nextpage" );
-              if ( !StringHelper.GD( pendingLink ) && !StringHelper.GD( nextPage ) ) {
+              if ( !StringHelper.IsNullOrEmpty( pendingLink ) && !StringHelper.IsNullOrEmpty( nextPage ) ) {
                 // A page's own next link goes in front of the remaining chain, so its pages are
                 // read before the chain goes on.
                 nextLink = "rabbithole=" + ( nextPage.StartsWith( "rabbithole=" ) ? TextHelper.Substring( nextPage, 11 ) : nextPage ) + "|" + TextHelper.Substring( pendingLink, 11 );
-              } else if ( !StringHelper.GD( nextPage ) ) {
+              } else if ( !StringHelper.IsNullOrEmpty( nextPage ) ) {
                 nextLink = nextPage;
-              } else if ( !StringHelper.GD( pendingLink ) ) {
+              } else if ( !StringHelper.IsNullOrEmpty( pendingLink ) ) {
                 nextLink = pendingLink;
               }
             } else {
-              if ( !StringHelper.GD( pendingLink ) ) {
+              if ( !StringHelper.IsNullOrEmpty( pendingLink ) ) {
                 nextLink = pendingLink;
               }
             }
           }
 
-          if ( !( StringHelper.GD( nextLink ) || nextLink.StartsWith( "http" ) ) ) {
+          if ( !( StringHelper.IsNullOrEmpty( nextLink ) || nextLink.StartsWith( "http" ) ) ) {
             if ( nextLink.StartsWith( "rabbithole=" ) ) {
               nextLink = ResolveChainedLinks( ServiceUrl, nextLink );
             } else {

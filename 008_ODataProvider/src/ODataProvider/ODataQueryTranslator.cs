@@ -13,7 +13,7 @@ namespace ODataProvider {
 				// Resolve the aggregate and compute clauses.
 				BuildAggregateClauses(statement.GetColumns());
 			}
-			else if(StringHelper.GD(selectClause)) {
+			else if(StringHelper.IsNullOrEmpty(selectClause)) {
 				// Determine the count option.
 				DetectCountMode(statement);
 				// Resolve the SELECT clause.
@@ -132,7 +132,7 @@ namespace ODataProvider {
 		// Set the lambda operator used for collections.
 		public void SetLambdaPrefix(string prefix) {
 			// An empty prefix is ignored, so the lambda operator is never blank.
-			if( StringHelper.GD(prefix) == false )
+			if( StringHelper.IsNullOrEmpty(prefix) == false )
 				lambdaPrefix = prefix;
 		}
 
@@ -200,14 +200,14 @@ namespace ODataProvider {
 			CamlStringBuilder builder = null;
 			string val = null;
 			// No aggregation values passed.
-			if (StringHelper.GD(clauses.Compute) && StringHelper.GD(clauses.Aggregate) && StringHelper.GD(clauses.GroupBy) && StringHelper.GD(clauses.Having))
+			if (StringHelper.IsNullOrEmpty(clauses.Compute) && StringHelper.IsNullOrEmpty(clauses.Aggregate) && StringHelper.IsNullOrEmpty(clauses.GroupBy) && StringHelper.IsNullOrEmpty(clauses.Having))
 				return(null);
 
 			builder = new CamlStringBuilder();
 			// Apply each part of the aggregate by serialization.
 			AppendTransformation(builder, "compute", clauses.Compute);
 
-			if (StringHelper.GD(clauses.Filter) == false )
+			if (StringHelper.IsNullOrEmpty(clauses.Filter) == false )
 				AppendTransformation(builder, "filter", StringHelper.UrlEncode(clauses.Filter));
 
 			// When both group and aggregate exist they are merged into a single
@@ -223,7 +223,7 @@ namespace ODataProvider {
 
 			// HAVING is applied as a filter after grouping, so it can refer to the aggregate
 			// aliases.
-			if (StringHelper.GD(clauses.Having) == false )
+			if (StringHelper.IsNullOrEmpty(clauses.Having) == false )
 				AppendTransformation(builder, "filter", StringHelper.UrlEncode(clauses.Having));
 
 			val = builder.ToString();
@@ -508,7 +508,7 @@ namespace ODataProvider {
 			try { name = NormalizeFunctionName(formula.GetColumnName(),false);} catch(Exception) {}
 			
 			// When we find a known function...
-			if(StringHelper.GD(name) == false)
+			if(StringHelper.IsNullOrEmpty(name) == false)
 			{
 				found = true;
 			}
@@ -528,7 +528,7 @@ namespace ODataProvider {
 		{
 			if(useCollectionProjection == true)
 			{
-				if(StringHelper.GD(resourceName) == false)
+				if(StringHelper.IsNullOrEmpty(resourceName) == false)
 				{
 					// For collection projection under a resource, root columns go to the main
 					// select. Others go to resource/name on v3, or to the expanded $select on v4.
@@ -567,7 +567,7 @@ namespace ODataProvider {
 			foreach(EvdeFen.Sql.SqlOrderSpec orderSpec in statement.GetOrderBy())
 			{
 				string term = ResolveOrderByTerm(orderSpec, columnSource, resourceName, navigationSetName, clauses.IsEmpty(), aggregateFormulas, aliases);
-				if(StringHelper.GD(term) == false)
+				if(StringHelper.IsNullOrEmpty(term) == false)
 					ODataRequestBuilder.AppendUniqueItem(term + (orderSpec.GetOrder() == EvdeFen.Sql.SortOrder.Desc ?  " desc" : ""), builder, (ValueList<string>) null);
 			}
 
@@ -619,7 +619,7 @@ namespace ODataProvider {
 		private string BuildNavigationClause()
 		{
 			string val = "";
-			if(StringHelper.GD(resourceName) == false)
+			if(StringHelper.IsNullOrEmpty(resourceName) == false)
 			{
 				CamlStringBuilder builder = new CamlStringBuilder();
 				String path;
@@ -652,7 +652,7 @@ namespace ODataProvider {
 			if(statement.GetCriteria() != null)
 			{
 				// V4 applies the criteria to the expanded navigation as well.
-				if(odataVersion >= 4 && StringHelper.GD(resourceName) == false)
+				if(odataVersion >= 4 && StringHelper.IsNullOrEmpty(resourceName) == false)
 					BuildCondition(ExpandBuffers.FilterBuffer, null, (EvdeFen.Sql.SqlExpression)statement.GetCriteria(), true, null);
 
 				BuildCondition(filter, rewritten, (EvdeFen.Sql.SqlExpression)statement.GetCriteria(), false, null);
@@ -690,7 +690,7 @@ namespace ODataProvider {
 			if(statement.GetCriteria() != null)
 			{
 				// V4 applies the criteria to the expanded navigation as well.
-				if(odataVersion >= 4 && StringHelper.GD(resourceName) == false)
+				if(odataVersion >= 4 && StringHelper.IsNullOrEmpty(resourceName) == false)
 					BuildCondition(ExpandBuffers.FilterBuffer, null, (EvdeFen.Sql.SqlExpression)statement.GetCriteria(), true, null);
 
 				result = BuildCondition(filter, rewritten, (EvdeFen.Sql.SqlExpression)statement.GetCriteria(), false, null);
@@ -800,7 +800,7 @@ namespace ODataProvider {
 					// Formula criteria also disable the key lookup path.
 					navigationState.ColumnMap = null;
 					OperandInfo operand = this.ResolveFormulaOperand((EvdeFen.Sql.SqlFormulaColumn) expression, aliases);
-					if(StringHelper.GD(operand.C) == false)
+					if(StringHelper.IsNullOrEmpty(operand.C) == false)
 						filter.vQ(operand.C);
 				}
 				else
@@ -952,7 +952,7 @@ namespace ODataProvider {
 					result = (this.IsOperatorSupported( criteria.GetLeft(), criteria.GetOperator(), criteria.GetRight() ) ? TranslationResult.ClientSide : TranslationResult.Unsupported);
 				}
 
-				bool hasResource = !StringHelper.GD(resourceName);
+				bool hasResource = !StringHelper.IsNullOrEmpty(resourceName);
 				bool navigationMapped = false;
 				bool isRoot = false;
 				
@@ -1077,7 +1077,7 @@ namespace ODataProvider {
 							{
 								// A non-Edm type with no enumeration is a complex type, which
 								// cannot be compared inside a lambda.
-								if( dataType.IndexOf( "Edm." ) == -1 && StringHelper.GD(enumType) ) {
+								if( dataType.IndexOf( "Edm." ) == -1 && StringHelper.IsNullOrEmpty(enumType) ) {
 									// Collections of complex types can't be filtered.
 									result = TranslationResult.Unsupported;
 
@@ -1232,15 +1232,15 @@ namespace ODataProvider {
 		{
 			string type = left.Value;
 
-			if(StringHelper.GD(type))
+			if(StringHelper.IsNullOrEmpty(type))
 				type = right.Value;
 
-			if(StringHelper.GD(type))
+			if(StringHelper.IsNullOrEmpty(type))
 				type = right.Value;
 
 			// With no type on either side, numbers default to one type code and everything else to
 			// another.
-			if(StringHelper.GD(type))
+			if(StringHelper.IsNullOrEmpty(type))
 				if( right.g == ColumnProvider.ColumnKind.Number || left.g == ColumnProvider.ColumnKind.Number )
 					type = ODataRequestBuilder.GetDataTypeName(8);
 				else
@@ -1301,7 +1301,7 @@ namespace ODataProvider {
 			val.IsCollection = StringHelper.ToBool( info.GetExtraInfo("other:iscollection"), val.IsCollection);
 			val.Value = info.GetExtraInfo( "other:internaldatatype" );
 			string name = info.GetExtraInfo( "other:internalcolumnname" );
-			if( StringHelper.GD(name) )
+			if( StringHelper.IsNullOrEmpty(name) )
 				name = info.GetColumnName();
 			// Names with the pseudo prefix are never sent as paths. Dotted names become slash
 			// paths: a.b gives a/b.
@@ -1351,7 +1351,7 @@ namespace ODataProvider {
 			foreach(EvdeFen.Sql.SqlExpression expression in expressions)
 			{
 				String name = ResolveExpression(expression, columns, navigation, resource );
-				if(StringHelper.GD(name) == false)
+				if(StringHelper.IsNullOrEmpty(name) == false)
 					list.vQ( ( list.X() > 0 ? "," : "" ) + StringHelper.UrlEncode(name) );
 			}
 			string result = null;
@@ -1829,7 +1829,7 @@ namespace ODataProvider {
 			String path = null;
 			// With no resource, every column is a plain property. Otherwise only root entity
 			// columns skip the resource prefix.
-			if(StringHelper.GD(resource) == true)
+			if(StringHelper.IsNullOrEmpty(resource) == true)
 				path = ResolveColumnName(column.GetColumnName(), columns);
 			else 
 			{
@@ -1850,7 +1850,7 @@ namespace ODataProvider {
 		{
 			// Empty parts are skipped, and parts after the first are separated by '/'. For
 			// example, compute(...)/groupby((a),aggregate(...)).
-			if( StringHelper.GD( value ) == false)
+			if( StringHelper.IsNullOrEmpty( value ) == false)
 				builder.vQ( (builder.X() > 0 ? "/" : "") + name + "(" + value + ")");
 		}
 
@@ -2158,7 +2158,7 @@ namespace ODataProvider {
 				// never have to appear in the criteria.
 				if(KeyCount == 0)
 					foreach(EvdeFen.Sql.ColumnInfo column in columns)
-						if(column.GetIsKey() && (StringHelper.GD(column.GetExtraInfo("other:internalcolumnname")) || column.GetExtraInfo("other:internalcolumnname").StartsWith( "EvdeFen." ) == false))
+						if(column.GetIsKey() && (StringHelper.IsNullOrEmpty(column.GetExtraInfo("other:internalcolumnname")) || column.GetExtraInfo("other:internalcolumnname").StartsWith( "EvdeFen." ) == false))
 							KeyCount++;
 			}
 
@@ -2169,7 +2169,7 @@ namespace ODataProvider {
 				CamlStringBuilder builder = new CamlStringBuilder();
 				// An empty entityUrl is derived from baseUrl and entitySet, adding a slash only
 				// when baseUrl lacks one.
-				if(StringHelper.GD(entityUrl))
+				if(StringHelper.IsNullOrEmpty(entityUrl))
 					entityUrl = baseUrl + (baseUrl.EndsWith("/") ? "" : "/") + entitySet;
 
 				// Only when every key column has a value.
@@ -2189,9 +2189,9 @@ namespace ODataProvider {
 						ColumnInfo key = (ColumnInfo)keys.DS();
 						string type = key.GetExtraInfo("other:internaldatatype");
 						string name = key.GetExtraInfo("other:internalcolumnname");
-						if(StringHelper.GD(name))
+						if(StringHelper.IsNullOrEmpty(name))
 							name = key.GetColumnName();
-						if( StringHelper.GD(type))
+						if( StringHelper.IsNullOrEmpty(type))
 							type = EdmTypeMapper.MapTypeCodeToEdm(key.GetDataType());
 
 						// A single key is written as a bare value; compound keys need name=value

@@ -16,22 +16,22 @@ namespace ODataProvider {
 			StringHelper.jM(this.RequestData, ErrorXPaths.MessageXPaths, ErrorXPaths.CodeXPaths);
 			this.Connection = (SharePointConnection2) args.GetContextProperty("connection");
 			ConnectionAuthHelper.ApplyConnectionProperties(args, this.RequestData, this.Connection);
-			bool flag = StringHelper.GD(this.Connection.GetConnectionProperty("DateTimeFormat"));
+			bool flag = StringHelper.IsNullOrEmpty(this.Connection.GetConnectionProperty("DateTimeFormat"));
 			if ( !flag )
 			{
 				this.SetDateTimeFormat(this.Connection.GetConnectionProperty("DateTimeFormat"));
 			}
-			flag = StringHelper.GD(this.Connection.GetConnectionProperty("DateFormat"));
+			flag = StringHelper.IsNullOrEmpty(this.Connection.GetConnectionProperty("DateFormat"));
 			if ( !flag )
 			{
 				this.SetDateFormat(this.Connection.GetConnectionProperty("DateFormat"));
 			}
-			flag = StringHelper.GD(this.Connection.GetConnectionProperty("DateTimeOffsetFormat"));
+			flag = StringHelper.IsNullOrEmpty(this.Connection.GetConnectionProperty("DateTimeOffsetFormat"));
 			if ( !flag )
 			{
 				this.SetDateTimeOffsetFormat(this.Connection.GetConnectionProperty("DateTimeOffsetFormat"));
 			}
-			flag = StringHelper.GD(this.Connection.GetConnectionProperty("ServerTimeZone"));
+			flag = StringHelper.IsNullOrEmpty(this.Connection.GetConnectionProperty("ServerTimeZone"));
 			if ( !flag )
 			{
 				this.SetTimezone(this.Connection.GetConnectionProperty("ServerTimeZone"));
@@ -50,7 +50,7 @@ namespace ODataProvider {
 			this.RequestData.AI("datetimeoffsetformat", this.GetDateTimeOffsetFormat());
 			this.RequestData.AI("datetimeformat", this.GetDateTimeFormat());
 			this.RequestData.AI("dateformat", this.GetDateFormat());
-			flag = !StringHelper.GD(this.ServiceUrl);
+			flag = !StringHelper.IsNullOrEmpty(this.ServiceUrl);
 			if ( !flag )
 			{
 				this.ServiceUrl = this.Connection.GetConnectionProperty("Url");
@@ -145,14 +145,14 @@ namespace ODataProvider {
 		
 		protected internal void AddFormatHeader(BuilderState state, TableInfo table)
 		{
-			bool flag = StringHelper.GD(this.ContentType);
+			bool flag = StringHelper.IsNullOrEmpty(this.ContentType);
 			if ( !flag )
 			{
 				state.AI("format", this.ContentType);
 			}
 			else
 			{
-				flag = StringHelper.GD(table.GetExtraInfo("other:ContentType"));
+				flag = StringHelper.IsNullOrEmpty(table.GetExtraInfo("other:ContentType"));
 				if ( !flag )
 				{
 					state.AI("format", table.GetExtraInfo("other:ContentType"));
@@ -164,31 +164,31 @@ namespace ODataProvider {
 		{
 			string version = "3.0";
 			string result;
-			bool flag = StringHelper.GD(this.ODataVersionSetting);
+			bool flag = StringHelper.IsNullOrEmpty(this.ODataVersionSetting);
 			if ( !flag )
 			{
 				version = this.ODataVersionSetting;
 			}
 			else
 			{
-				flag = StringHelper.GD(this.Connection.GetConnectionProperty("ODataVersion")) || this.Connection.GetConnectionProperty("ODataVersion").ToUpper().Equals("AUTO");
+				flag = StringHelper.IsNullOrEmpty(this.Connection.GetConnectionProperty("ODataVersion")) || this.Connection.GetConnectionProperty("ODataVersion").ToUpper().Equals("AUTO");
 				if ( !flag )
 				{
 					version = this.Connection.GetConnectionProperty("ODataVersion");
 				}
 				else
 				{
-					flag = StringHelper.GD(this.Connection.GetConnectionProperty("_DetectedODataVersion"));
+					flag = StringHelper.IsNullOrEmpty(this.Connection.GetConnectionProperty("_DetectedODataVersion"));
 					if ( !flag )
 					{
 						version = this.Connection.GetConnectionProperty("_DetectedODataVersion");
 					}
 					else
 					{
-						flag = StringHelper.GD(this.Connection.GetConnectionProperty("HTTPTestFile"));
+						flag = StringHelper.IsNullOrEmpty(this.Connection.GetConnectionProperty("HTTPTestFile"));
 						if ( !flag )
 						{
-							flag = StringHelper.GD(ODataMetadataParser.GetCachedVersion(this.Connection.GetConnectionProperty("HTTPTestFile")));
+							flag = StringHelper.IsNullOrEmpty(ODataMetadataParser.GetCachedVersion(this.Connection.GetConnectionProperty("HTTPTestFile")));
 							if ( !flag )
 							{
 								version = ODataMetadataParser.GetCachedVersion(this.Connection.GetConnectionProperty("HTTPTestFile"));
@@ -196,10 +196,10 @@ namespace ODataProvider {
 						}
 						else
 						{
-							flag = StringHelper.GD(this.Connection.GetConnectionProperty("Url"));
+							flag = StringHelper.IsNullOrEmpty(this.Connection.GetConnectionProperty("Url"));
 							if ( !flag )
 							{
-								flag = StringHelper.GD(ODataMetadataParser.GetCachedVersion(this.Connection.GetConnectionProperty("Url")));
+								flag = StringHelper.IsNullOrEmpty(ODataMetadataParser.GetCachedVersion(this.Connection.GetConnectionProperty("Url")));
 								if ( !flag )
 								{
 									version = ODataMetadataParser.GetCachedVersion(this.Connection.GetConnectionProperty("Url"));
@@ -271,13 +271,13 @@ namespace ODataProvider {
 						if ( !flag )
 						{
 							string name = column.InternalColumnName;
-							flag = !StringHelper.GD(name);
+							flag = !StringHelper.IsNullOrEmpty(name);
 							if ( !flag )
 							{
 								name = column.Name;
 							}
 							string dataType = column.InternalDataType;
-							flag = !StringHelper.GD(dataType);
+							flag = !StringHelper.IsNullOrEmpty(dataType);
 							if ( !flag )
 							{
 								dataType = ODataRequestBuilder.GetDataTypeName(column.DataType);
@@ -290,7 +290,7 @@ namespace ODataProvider {
 							}
 							else
 							{
-								flag = StringHelper.GD(column.InternalColumnName);
+								flag = StringHelper.IsNullOrEmpty(column.InternalColumnName);
 								if ( !flag )
 								{
 									literal = row.GetValue(column.InternalColumnName);
@@ -301,7 +301,7 @@ namespace ODataProvider {
 									literal = row.GetValue(column.Name);
 								}
 							}
-							flag = name.StartsWith("EvdeFen.") || StringHelper.GD(literal);
+							flag = name.StartsWith("EvdeFen.") || StringHelper.IsNullOrEmpty(literal);
 							if ( !flag )
 							{
 								literal = ODataFormatter.FormatLiteralOptions(dataType, literal, version, "", false, this.dateFormat, this.dateTimeFormat, this.dateTimeOffsetFormat, this.ConvertToTimezone, true);
@@ -368,13 +368,13 @@ namespace ODataProvider {
 							ColumnInfo column = tableColumns[index];
 							bool isKey = StringHelper.ToBool(column.GetExtraInfo("other:internalkey"), false);
 							string name = column.GetExtraInfo("other:internalcolumnname");
-							flag = !StringHelper.GD(name);
+							flag = !StringHelper.IsNullOrEmpty(name);
 							if ( !flag )
 							{
 								name = column.GetColumnName();
 							}
 							string dataType = column.GetExtraInfo("other:internaldatatype");
-							flag = !StringHelper.GD(dataType);
+							flag = !StringHelper.IsNullOrEmpty(dataType);
 							if ( !flag )
 							{
 								dataType = ODataRequestBuilder.GetDataTypeName(column.GetDataType());
@@ -427,7 +427,7 @@ namespace ODataProvider {
 		
 		private void ApplyKeyFromId(BuilderState row, CommandArguments args, string id, ColumnResolver columns)
 		{
-			bool flag = StringHelper.GD(id) || !id.ToLower().StartsWith("http") || !(id.IndexOf('(') > -1);
+			bool flag = StringHelper.IsNullOrEmpty(id) || !id.ToLower().StartsWith("http") || !(id.IndexOf('(') > -1);
 			if ( !flag )
 			{
 				string keyText = TextHelper.Substring(id, id.IndexOf('(') + 1, id.Length - 1);
@@ -440,7 +440,7 @@ namespace ODataProvider {
 						if ( !flag )
 						{
 							string dataType = columns.UC(index, "other:internaldatatype");
-							flag = !StringHelper.GD(dataType);
+							flag = !StringHelper.IsNullOrEmpty(dataType);
 							if ( !flag )
 							{
 								continue;
@@ -472,7 +472,7 @@ namespace ODataProvider {
 							{
 								for ( int columnIndex = 0;  (columnIndex < columns.e()); columnIndex++ ) {
 									string internalName = columns.UC(columnIndex, "other:internalcolumnname");
-									flag = StringHelper.GD(internalName) || internalName.IndexOf(keyName) != 0;
+									flag = StringHelper.IsNullOrEmpty(internalName) || internalName.IndexOf(keyName) != 0;
 									if ( !flag )
 									{
 										column = columns.e(columnIndex);
@@ -480,7 +480,7 @@ namespace ODataProvider {
 									}
 								}
 							}
-							flag = column == null || StringHelper.GD(column.GetExtraInfo("other:internaldatatype"));
+							flag = column == null || StringHelper.IsNullOrEmpty(column.GetExtraInfo("other:internaldatatype"));
 							if ( !flag )
 							{
 								string dataType = column.GetExtraInfo("other:internaldatatype");
@@ -525,7 +525,7 @@ namespace ODataProvider {
 				if ( !flag )
 				{
 					NameValueStore values = (NameValueStore) (object) row.GetColumnMap();
-					string prefix = !StringHelper.GD(rootName) ? rootName.ToLower() : "";
+					string prefix = !StringHelper.IsNullOrEmpty(rootName) ? rootName.ToLower() : "";
 					KeyEnumerator keys = aliases.b();
 					while ( keys.Dn() )
 					{
@@ -573,7 +573,7 @@ namespace ODataProvider {
 					string[] names = row.GetNames();
 					for ( int index = 0;  (index < names.Length); index++ ) {
 						string name = names[index];
-						flag = StringHelper.GD(rootName);
+						flag = StringHelper.IsNullOrEmpty(rootName);
 						if ( !flag )
 						{
 							for ( int prefixIndex = 0;  (prefixIndex < inlinePrefixes.Length); prefixIndex++ ) {
@@ -617,7 +617,7 @@ namespace ODataProvider {
 					string key = (string) keys.DS();
 					this.Context.SetProperty(key, extras.e(key));
 				}
-				flag = StringHelper.GD(nextLink) || !hasMore;
+				flag = StringHelper.IsNullOrEmpty(nextLink) || !hasMore;
 				if ( !flag )
 				{
 					this.Context.SetProperty("rows@next", count + "|" + nextLink);
@@ -636,7 +636,7 @@ namespace ODataProvider {
 				if ( !flag )
 				{
 					string text = row.GetValue(name);
-					flag = StringHelper.GD(text);
+					flag = StringHelper.IsNullOrEmpty(text);
 					if ( !flag )
 					{
 						DateTimeParser parsed = DateTimeParser.xy(text, this.ConvertToTimezone);
@@ -668,7 +668,7 @@ namespace ODataProvider {
 					if ( !flag )
 					{
 						string headerValue = request.GetValueAt(headerValueKey, headerIndex);
-						flag = StringHelper.GD(headerValue);
+						flag = StringHelper.IsNullOrEmpty(headerValue);
 						if ( !flag )
 						{
 							query.vQ(((query.X() > 0) ? "&" : "") + "");
@@ -733,10 +733,10 @@ namespace ODataProvider {
 			{
 				string key = (string) keys.DS();
 				ColumnMetadata column = columns.e(key);
-				bool flag = !column.IsNavigation && StringHelper.GD(column.NavigationEntitySet);
+				bool flag = !column.IsNavigation && StringHelper.IsNullOrEmpty(column.NavigationEntitySet);
 				if ( !flag )
 				{
-					flag = StringHelper.GD(column.Caption);
+					flag = StringHelper.IsNullOrEmpty(column.Caption);
 					if ( !flag )
 					{
 						result.Add(column);
@@ -772,10 +772,10 @@ namespace ODataProvider {
 					if (flag == false)
 						continue;
 					ColumnInfo info = columns.h(sqlColumn.GetColumnName());
-					flag = !StringHelper.ToBool(info.GetExtraInfo("other:isnavigation"), false) && StringHelper.GD(info.GetExtraInfo("other:navigationentityset"));
+					flag = !StringHelper.ToBool(info.GetExtraInfo("other:isnavigation"), false) && StringHelper.IsNullOrEmpty(info.GetExtraInfo("other:navigationentityset"));
 					if (flag)
 						continue;
-					flag = StringHelper.GD(sqlColumn.GetValueExpr().Evaluate().GetValueAsString("", this.Connection.GetSecondaryCache().O()));
+					flag = StringHelper.IsNullOrEmpty(sqlColumn.GetValueExpr().Evaluate().GetValueAsString("", this.Connection.GetSecondaryCache().O()));
 					if (flag)
 						continue;
 					ColumnMetadata navigation = new ColumnMetadata(info);
@@ -823,7 +823,7 @@ namespace ODataProvider {
 					}
 					else
 					{
-						flag = StringHelper.GD(column.Caption);
+						flag = StringHelper.IsNullOrEmpty(column.Caption);
 						if ( !flag )
 						{
 							flag = !this.SupportsBinds;
@@ -834,12 +834,12 @@ namespace ODataProvider {
 							else
 							{
 								string target = column.NavigationReferenceTable;
-								flag = !StringHelper.GD(target);
+								flag = !StringHelper.IsNullOrEmpty(target);
 								if ( !flag )
 								{
 									target = column.NavigationEntitySet;
 								}
-								flag = StringHelper.GD(target);
+								flag = StringHelper.IsNullOrEmpty(target);
 								if ( !flag )
 								{
 									ColumnResolver targetColumns = ColumnProvider.V(this.Connection, target);
@@ -879,7 +879,7 @@ namespace ODataProvider {
 			}
 			else
 			{
-				if ( StringHelper.GD(column.NavigationIsCollection) )
+				if ( StringHelper.IsNullOrEmpty(column.NavigationIsCollection) )
 				{
 					string[] defaults = new[]{"false"};
 					collectionFlags = defaults;
@@ -894,7 +894,7 @@ namespace ODataProvider {
 					string[] defaults = new[]{column.InternalColumnName};
 					navProperties = defaults;
 				}
-				flag = entitySets.Length <= 0 || !column.IsNavigation || StringHelper.GD(column.NavigationReferenceTable);
+				flag = entitySets.Length <= 0 || !column.IsNavigation || StringHelper.IsNullOrEmpty(column.NavigationReferenceTable);
 				if ( !flag )
 				{
 					ColumnInfo[] targetColumns = ColumnProvider.O((IDataConnection) this.Connection, column.NavigationReferenceTable);
@@ -956,7 +956,7 @@ namespace ODataProvider {
 		
 		protected internal virtual BuilderState[] BuildBindReferences(string baseUrl, string entitySet, ValueList<ColumnMetadata> items, double version)
 		{
-			bool flag = this.UseIdUrl || StringHelper.GD(entitySet);
+			bool flag = this.UseIdUrl || StringHelper.IsNullOrEmpty(entitySet);
 			BuilderState[] result;
 			if ( !flag )
 			{
@@ -1093,7 +1093,7 @@ namespace ODataProvider {
 					column.DataType = info.GetDataType();
 					column.InternalDataType = info.GetExtraInfo("other:internaldatatype");
 					column.SchemaNamespace = info.GetExtraInfo("other:schemanamespace");
-					flag = StringHelper.GD(info.GetExtraInfo("other:iscollection"));
+					flag = StringHelper.IsNullOrEmpty(info.GetExtraInfo("other:iscollection"));
 					if ( !flag )
 					{
 						column.IsCollection = StringHelper.ToBool(info.GetExtraInfo("other:iscollection"), false);
@@ -1105,7 +1105,7 @@ namespace ODataProvider {
 						keys.O(column.InternalColumnName, column.Name);
 					}
 					column.IsNavigation = StringHelper.ToBool(info.GetExtraInfo("other:isnavigation"), false);
-					flag = !column.IsNavigation && (StringHelper.GD(info.GetExtraInfo("other:navproperty")) || !this.BindOnNavigations);
+					flag = !column.IsNavigation && (StringHelper.IsNullOrEmpty(info.GetExtraInfo("other:navproperty")) || !this.BindOnNavigations);
 					if ( !flag )
 					{
 						column.NavigationEntitySet = info.GetExtraInfo("other:navigationentityset");
@@ -1128,7 +1128,7 @@ namespace ODataProvider {
 				navProperties = defaults;
 			}
 			string[] flags = null;
-			if ( StringHelper.GD(column.NavigationIsCollection) )
+			if ( StringHelper.IsNullOrEmpty(column.NavigationIsCollection) )
 			{
 				string[] defaults = new[]{"false"};
 				flags = defaults;
@@ -1165,14 +1165,14 @@ namespace ODataProvider {
 				relatedNamespace = "http://schemas.microsoft.com/ado/2007/08/dataservices";
 			}
 			for ( int index = 0;  (index < rows.Length); index++ ) {
-				flag = !this.SupportsBinds || !this.UseIdUrl || StringHelper.GD(rows[index].GetValueAt("id", 0));
+				flag = !this.SupportsBinds || !this.UseIdUrl || StringHelper.IsNullOrEmpty(rows[index].GetValueAt("id", 0));
 				if ( !flag )
 				{
 					references.Add(rows[index].GetValueAt("id", 0));
 				}
 				else
 				{
-					flag = !this.SupportsBinds || this.UseIdUrl || StringHelper.GD(rows[index].GetValueAt("odata_bind", 0));
+					flag = !this.SupportsBinds || this.UseIdUrl || StringHelper.IsNullOrEmpty(rows[index].GetValueAt("odata_bind", 0));
 					if ( !flag )
 					{
 						references.Add(rows[index].GetValueAt("odata_bind", 0));
@@ -1195,7 +1195,7 @@ namespace ODataProvider {
 							loaded = true;
 							string[] fieldNames = rows[index].GetNames();
 							string entry = this.SerializeEntity(rows[index], contentType, version, names, columns, keys, fieldNames, "", contentType.Equals("application/atom+xml") ? indent + "      " : indent + "  ");
-							flag = builder.X() <= 0 || StringHelper.GD(entry);
+							flag = builder.X() <= 0 || StringHelper.IsNullOrEmpty(entry);
 							if ( !flag )
 							{
 								flag = !contentType.ToLower().Contains("json");
@@ -1214,7 +1214,7 @@ namespace ODataProvider {
 				}
 			}
 			bool hasEntries = false;
-			flag = StringHelper.GD(builder.ToString());
+			flag = StringHelper.IsNullOrEmpty(builder.ToString());
 			if ( !flag )
 			{
 				hasEntries = true;
@@ -1336,7 +1336,7 @@ namespace ODataProvider {
 			{
 				string tableFormat = table.GetExtraInfo("other:ContentType");
 				string dataFormat = this.Connection.GetConnectionProperty("DataFormat");
-				flag = (StringHelper.GD(tableFormat) || !TextHelper.EqualsIgnoreCase(tableFormat, "JSON")) && (StringHelper.GD(dataFormat) || !TextHelper.EqualsIgnoreCase(dataFormat, "JSON"));
+				flag = (StringHelper.IsNullOrEmpty(tableFormat) || !TextHelper.EqualsIgnoreCase(tableFormat, "JSON")) && (StringHelper.IsNullOrEmpty(dataFormat) || !TextHelper.EqualsIgnoreCase(dataFormat, "JSON"));
 				if ( !flag )
 				{
 					contentType = "application/json";
@@ -1356,14 +1356,14 @@ namespace ODataProvider {
 			this.AddLinkBindings(parser, columns, table, indent, properties);
 			string href = table.GetExtraInfo("other:TableHref");
 			string entitySet = "";
-			bool flag = StringHelper.GD(url);
+			bool flag = StringHelper.IsNullOrEmpty(url);
 			if ( !flag )
 			{
 				this.RequestData.AI("url", url);
 			}
 			else
 			{
-				flag = StringHelper.GD(href) || !href.StartsWith("http");
+				flag = StringHelper.IsNullOrEmpty(href) || !href.StartsWith("http");
 				if ( !flag )
 				{
 					flag = !href.EndsWith("/");
@@ -1375,14 +1375,14 @@ namespace ODataProvider {
 					entitySet = TextHelper.Substring(href, href.LastIndexOf("/") + 1);
 				}
 			}
-			flag = !StringHelper.GD(entitySet);
+			flag = !StringHelper.IsNullOrEmpty(entitySet);
 			if ( !flag )
 			{
-				entitySet = !StringHelper.GD(entitySetName) ? entitySetName : table.GetTableName();
+				entitySet = !StringHelper.IsNullOrEmpty(entitySetName) ? entitySetName : table.GetTableName();
 			}
 			this.RequestData.AI("entityset", entitySet);
 			this.RequestData.AI("id", !id.Equals("") ? id : this.FormatEntityId(null, table.GetTableName(), this.GetODataVersionNumber(), false, this.RequestData, ""));
-			flag = !this.UseETags || StringHelper.GD(args.GetVariable("etag"));
+			flag = !this.UseETags || StringHelper.IsNullOrEmpty(args.GetVariable("etag"));
 			if ( !flag )
 			{
 				this.RequestData.AI("etag", this.EncodeEtag(args.GetVariable("etag")));
@@ -1397,14 +1397,14 @@ namespace ODataProvider {
 			flag = results.Length <= 0;
 			if ( !flag )
 			{
-				flag = !this.UseIdUrl || !StringHelper.GD(results[0].GetValue("id"));
+				flag = !this.UseIdUrl || !StringHelper.IsNullOrEmpty(results[0].GetValue("id"));
 				if ( !flag )
 				{
 					newId = this.BuildKeyPredicate(null, table, this.GetODataVersionNumber(), true, results[0], "");
 				}
 				else
 				{
-					flag = this.UseIdUrl || StringHelper.GD(results[0].GetValue("id"));
+					flag = this.UseIdUrl || StringHelper.IsNullOrEmpty(results[0].GetValue("id"));
 					if ( !flag )
 					{
 						this.ApplyKeyFromId(results[0], args, results[0].GetValue("id"), columns);
@@ -1412,7 +1412,7 @@ namespace ODataProvider {
 				}
 			}
 			StringDictionary<string, string> extras = new StringDictionary<string, string>();
-			flag = !this.UseIdUrl || StringHelper.GD(newId);
+			flag = !this.UseIdUrl || StringHelper.IsNullOrEmpty(newId);
 			if ( !flag )
 			{
 				extras.O("id", newId);
@@ -1486,7 +1486,7 @@ namespace ODataProvider {
 		protected internal void AddPropertyFields(ColumnInfo column, string value, TableInfo table, string indent, StringDictionary<string, ColumnInfo> properties)
 		{
 			string dataType = column.GetExtraInfo("other:internaldatatype");
-			bool flag = !StringHelper.GD(dataType);
+			bool flag = !StringHelper.IsNullOrEmpty(dataType);
 			if ( !flag )
 			{
 				dataType = ODataRequestBuilder.GetDataTypeName(column.GetDataType());
@@ -1499,13 +1499,13 @@ namespace ODataProvider {
 				dataType = "#Collection(" + dataType + ")";
 			}
 			string columnName = column.GetColumnName();
-			flag = StringHelper.GD(internalName) || !internalName.StartsWith("EvdeFen.");
+			flag = StringHelper.IsNullOrEmpty(internalName) || !internalName.StartsWith("EvdeFen.");
 			if ( !flag )
 			{
 			}
 			else
 			{
-				flag = !StringHelper.GD(internalName);
+				flag = !StringHelper.IsNullOrEmpty(internalName);
 				if ( !flag )
 				{
 					internalName = columnName;
@@ -1518,7 +1518,7 @@ namespace ODataProvider {
 						return;
 					}
 				}
-				flag = StringHelper.ToBool(column.GetExtraInfo("other:isnavigation"), false) || this.OnlyBindOnNavigations && !StringHelper.GD(column.GetExtraInfo("other:navigationentityset"));
+				flag = StringHelper.ToBool(column.GetExtraInfo("other:isnavigation"), false) || this.OnlyBindOnNavigations && !StringHelper.IsNullOrEmpty(column.GetExtraInfo("other:navigationentityset"));
 				if ( !flag )
 				{
 					this.RequestData.AI("propertyname#", internalName);
@@ -1542,7 +1542,7 @@ namespace ODataProvider {
 			for ( int index = 0;  (index < list.Length); index++ ) {
 				ColumnInfo column = list[index];
 				string name = column.GetExtraInfo("other:internalcolumnname");
-				flag = StringHelper.GD(name) || name.IndexOf("EvdeFen.") == 0 || StringHelper.ToBool(column.GetExtraInfo("other:isnavigation"), false);
+				flag = StringHelper.IsNullOrEmpty(name) || name.IndexOf("EvdeFen.") == 0 || StringHelper.ToBool(column.GetExtraInfo("other:isnavigation"), false);
 				if ( !flag )
 				{
 					name = name.Replace(".", "_");
@@ -1566,7 +1566,7 @@ namespace ODataProvider {
 		public static bool IsRootEntity(ColumnInfo column)
 		{
 			bool result;
-			bool flag = StringHelper.GD(column.GetExtraInfo("other:parententityset"));
+			bool flag = StringHelper.IsNullOrEmpty(column.GetExtraInfo("other:parententityset"));
 			if ( !flag )
 			{
 				result = true;
@@ -1585,7 +1585,7 @@ namespace ODataProvider {
 			if ( !flag )
 			{
 				name = column.GetExtraInfo("other:internalcolumnname");
-				flag = !StringHelper.GD(name);
+				flag = !StringHelper.IsNullOrEmpty(name);
 				if ( !flag )
 				{
 					name = column.GetColumnName();
@@ -1621,14 +1621,14 @@ namespace ODataProvider {
 			ColumnInfo[] list = columns;
 			for ( int index = 0;  (index < list.Length); index++ ) {
 				ColumnInfo column = list[index];
-				flag = StringHelper.GD(column.GetExtraInfo("other:parententityset")) || !column.GetIsKey();
+				flag = StringHelper.IsNullOrEmpty(column.GetExtraInfo("other:parententityset")) || !column.GetIsKey();
 				ColumnMetadata key;
 				if ( !flag )
 				{
 					key = new ColumnMetadata(column);
 					key.IsKey = true;
 					keys.O(key.Name, key);
-					flag = !StringHelper.GD(ColumnProvider.te(statement.GetCriteria(), key.Name));
+					flag = !StringHelper.IsNullOrEmpty(ColumnProvider.te(statement.GetCriteria(), key.Name));
 					if ( !flag )
 					{
 						flag = supportsExpand ? true : enabled;
@@ -1768,20 +1768,20 @@ namespace ODataProvider {
 		
 		protected internal static void ReadSessionHeaders(bool refresh, SharePointConnection2 connection, BuilderState response)
 		{
-			bool flag = (!refresh || !StringHelper.GD(connection.GetConnectionProperty("_sapcsrftoken"))) && !StringHelper.GD(connection.GetConnectionProperty("_DetectedODataVersion")) || !(response.GetIndex("odata:header_name") > 0);
+			bool flag = (!refresh || !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("_sapcsrftoken"))) && !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("_DetectedODataVersion")) || !(response.GetIndex("odata:header_name") > 0);
 			if ( !flag )
 			{
 				int count = response.GetIndex("odata:header_name");
 				for ( int index = 0;  (index < count); index++ ) {
 					string headerName = response.GetValueAt("odata:header_name", index);
-					flag = !StringHelper.GD(connection.GetConnectionProperty("_sapcsrftoken")) || StringHelper.GD(headerName) || !StringHelper.EqualsIgnoreCase(headerName, "X-CSRF-Token");
+					flag = !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("_sapcsrftoken")) || StringHelper.IsNullOrEmpty(headerName) || !StringHelper.EqualsIgnoreCase(headerName, "X-CSRF-Token");
 					if ( !flag )
 					{
 						connection.SetConnectionProperty("_sapcsrftoken", response.GetValueAt("odata:header_value", index));
 					}
 					else
 					{
-						flag = !StringHelper.GD(connection.GetConnectionProperty("_sapcookie")) || StringHelper.GD(headerName) || !StringHelper.EqualsIgnoreCase(headerName, "cookies");
+						flag = !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("_sapcookie")) || StringHelper.IsNullOrEmpty(headerName) || !StringHelper.EqualsIgnoreCase(headerName, "cookies");
 						if ( !flag )
 						{
 							connection.SetConnectionProperty("_sapcookie", response.GetValueAt("odata:header_value", index));
@@ -1789,7 +1789,7 @@ namespace ODataProvider {
 						else
 						{
 							string version;
-							flag = !StringHelper.GD(connection.GetConnectionProperty("_DetectedODataVersion")) || StringHelper.GD(headerName) || !StringHelper.EqualsIgnoreCase(headerName, "OData-Version");
+							flag = !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("_DetectedODataVersion")) || StringHelper.IsNullOrEmpty(headerName) || !StringHelper.EqualsIgnoreCase(headerName, "OData-Version");
 							if ( !flag )
 							{
 								version = response.GetValueAt("odata:header_value", index);
@@ -1802,7 +1802,7 @@ namespace ODataProvider {
 							}
 							else
 							{
-								flag = !StringHelper.GD(connection.GetConnectionProperty("_DetectedODataVersion")) || StringHelper.GD(headerName) || !StringHelper.EqualsIgnoreCase(headerName, "DataServiceVersion");
+								flag = !StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("_DetectedODataVersion")) || StringHelper.IsNullOrEmpty(headerName) || !StringHelper.EqualsIgnoreCase(headerName, "DataServiceVersion");
 								if ( !flag )
 								{
 									version = response.GetValueAt("odata:header_value", index);
@@ -1828,7 +1828,7 @@ namespace ODataProvider {
 				return ;
 			}
 			this.Context.SetContextValue("EnsuringCSRF", "true");
-			flag = !StringHelper.GD(this.Connection.GetConnectionProperty("_sapcsrftoken")) && !StringHelper.GD(this.Connection.GetConnectionProperty("_sapcookie"));
+			flag = !StringHelper.IsNullOrEmpty(this.Connection.GetConnectionProperty("_sapcsrftoken")) && !StringHelper.IsNullOrEmpty(this.Connection.GetConnectionProperty("_sapcookie"));
 			if ( !flag )
 			{
 				for ( int index = 0;  (index < this.RequestData.GetIndex("header:name")); index++ ) {
@@ -1842,13 +1842,13 @@ namespace ODataProvider {
 				}
 				this.Context.CallForItems((ConnectionCommandBase) new CsrfTokenOperation(), this.RequestData);
 			}
-			flag = StringHelper.GD(this.Connection.GetConnectionProperty("_sapcsrftoken"));
+			flag = StringHelper.IsNullOrEmpty(this.Connection.GetConnectionProperty("_sapcsrftoken"));
 			if ( !flag )
 			{
 				this.RequestData.AddValue("header:name", "X-CSRF-Token");
 				this.RequestData.AddValue("header:value", this.Connection.GetConnectionProperty("_sapcsrftoken"));
 			}
-			flag = StringHelper.GD(this.Connection.GetConnectionProperty("_sapcookie"));
+			flag = StringHelper.IsNullOrEmpty(this.Connection.GetConnectionProperty("_sapcookie"));
 			if ( !flag )
 			{
 				ColumnProvider.m(this.Connection.GetConnectionProperty("_sapcookie"), this.RequestData);
@@ -1904,7 +1904,7 @@ namespace ODataProvider {
 		{
 			string url = baseUrl + tableName;
 			TableInfo table = ColumnProvider.Y(args, tableName, strict);
-			bool flag = StringHelper.GD(table.GetExtraInfo("other:TableHref"));
+			bool flag = StringHelper.IsNullOrEmpty(table.GetExtraInfo("other:TableHref"));
 			string result;
 			if ( !flag )
 			{

@@ -46,19 +46,19 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
       // Strips the 9-character "parentid:" prefix, so "parentid:Orders" is stored as "Orders".
       parentIds.O(TextHelper.Substring(name, 9), args.GetVariable(name));
     }
-    if (!StringHelper.GD(base.Context.GetVariable("format"))) {
+    if (!StringHelper.IsNullOrEmpty(base.Context.GetVariable("format"))) {
       PayloadFormat = base.Context.GetVariable("format").ToUpper();
     }
-    if (!StringHelper.GD(base.Context.GetVariable("collectionformat"))) {
+    if (!StringHelper.IsNullOrEmpty(base.Context.GetVariable("collectionformat"))) {
       CollectionFormat = base.Context.GetVariable("collectionformat").ToLower();
     }
-    if (!StringHelper.GD(base.Context.GetVariable("pushOnNavigation"))) {
+    if (!StringHelper.IsNullOrEmpty(base.Context.GetVariable("pushOnNavigation"))) {
       PushOnNavigation = base.Context.GetVariable("pushOnNavigation");
     }
-    if (!StringHelper.GD(base.Context.GetVariable("parentType"))) {
+    if (!StringHelper.IsNullOrEmpty(base.Context.GetVariable("parentType"))) {
       parentType = base.Context.GetVariable("parentType");
     }
-    if (!StringHelper.GD(base.Context.GetVariable("navigationType"))) {
+    if (!StringHelper.IsNullOrEmpty(base.Context.GetVariable("navigationType"))) {
       navigationType = base.Context.GetVariable("navigationType");
     }
     ConfigureJson(args);
@@ -102,12 +102,12 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
   public void SetFormat(String format) {
     // Any format containing "json" wins, and the collection format is filled only if it was left
     // empty.
-    if (!StringHelper.GD(format) && format.ToLower().Contains("json")) {
+    if (!StringHelper.IsNullOrEmpty(format) && format.ToLower().Contains("json")) {
       PayloadFormat = "JSON";
       if (CollectionFormat.Equals("")) {
         CollectionFormat = "json";
       }
-    } else if (!StringHelper.GD(format) && (format.Contains("xml") || format.Contains("atom"))) {
+    } else if (!StringHelper.IsNullOrEmpty(format) && (format.Contains("xml") || format.Contains("atom"))) {
       PayloadFormat = "XML";
       if (CollectionFormat.Equals("")) {
         CollectionFormat = "xml";
@@ -176,11 +176,11 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
     if (jsonPagingHandler != null) {
       jsonPagingHandler.WritePagingInfo();
       if (jsonPagingHandler.Position == 0) {
-        if (!StringHelper.GD(jsonPagingHandler.NextPageLink)) {
+        if (!StringHelper.IsNullOrEmpty(jsonPagingHandler.NextPageLink)) {
           base.Context.SetProperty("meta:keeppaging", jsonPagingHandler.NextPageLink);
           base.Context.PushResult();
         } else {
-          if (jsonPagingHandler.IsPageEnd() && !StringHelper.GD(base.Context.GetVariable("top"))) {
+          if (jsonPagingHandler.IsPageEnd() && !StringHelper.IsNullOrEmpty(base.Context.GetVariable("top"))) {
             base.Context.SetProperty("meta:keeppaging", "cdataoffset");
             base.Context.PushResult();
           }
@@ -193,7 +193,7 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
     if (atomReader != null) {
       atomReader.WriteNextLink();
       // Paging is only carried on here when no entries were saved from this page.
-      if (atomReader.SavedCount == 0 && !StringHelper.GD(atomReader.NextLink)) {
+      if (atomReader.SavedCount == 0 && !StringHelper.IsNullOrEmpty(atomReader.NextLink)) {
         base.Context.SetProperty("meta:keeppaging", atomReader.NextLink);
         base.Context.PushResult();
       }
@@ -258,7 +258,7 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
 
   private void ConfigureJson(CommandArguments args) {
     String[] collections = null;
-    if (!StringHelper.GD(args.GetVariable("collections"))) {
+    if (!StringHelper.IsNullOrEmpty(args.GetVariable("collections"))) {
       collections = StringHelper.Us(args.GetVariable("collections"), true);
     }
     NameValueStore nameMap = new NameValueStore();
@@ -279,7 +279,7 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
       resultsPath = "/json/d/";
     }
     String entityName = "";
-    if (!StringHelper.GD(args.GetVariable("xpathentityname"))) {
+    if (!StringHelper.IsNullOrEmpty(args.GetVariable("xpathentityname"))) {
       entityName = args.GetVariable("xpathentityname");
     }
     int subRepeatCount = base.Context.GetVariableIndex("subrepeatXPaths");
@@ -288,15 +288,15 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
     }
     // Inside this branch PushOnNavigation is never empty, so the check below always takes its else
     // side.
-    if (!StringHelper.GD(PushOnNavigation)) {
+    if (!StringHelper.IsNullOrEmpty(PushOnNavigation)) {
       if (jsonPagingHandler == null) {
         jsonPagingHandler = new JsonPagingHandler(args);
       }
       jsonPagingHandler.K(BatchWriter.X);
-      jsonPagingHandler.mm(!StringHelper.GD(CollectionFormat) ? CollectionFormat : "json");
+      jsonPagingHandler.mm(!StringHelper.IsNullOrEmpty(CollectionFormat) ? CollectionFormat : "json");
       jsonPagingHandler.mo(false);
       jsonPagingHandler.Z(this);
-      if (StringHelper.GD(PushOnNavigation)) {
+      if (StringHelper.IsNullOrEmpty(PushOnNavigation)) {
         if (parentType.Equals("EntitySet")) {
           // Removes the trailing slash, so "/json/d/results/" becomes "/json/d/results".
           repeatPaths.Add(TextHelper.Substring(resultsPath, 0, resultsPath.Length - 1));
@@ -424,13 +424,13 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
   }
   private void ConfigureAtom(CommandArguments args) {
     atomReader = new AtomFeedReader(args);
-    atomReader.SetNameCase(!StringHelper.GD(CollectionFormat) ? CollectionFormat : "xml");
+    atomReader.SetNameCase(!StringHelper.IsNullOrEmpty(CollectionFormat) ? CollectionFormat : "xml");
     atomReader.SetCacheContent(true);
     atomReader.SetSkipEmptyRepeats(false);
     atomReader.SetItemSink((IJsonReaderEvents) this);
     atomReader.SetIndexedPath(false);
     String[] collections = null;
-    if (!StringHelper.GD(args.GetVariable("collections"))) {
+    if (!StringHelper.IsNullOrEmpty(args.GetVariable("collections"))) {
       collections = StringHelper.Us(args.GetVariable("collections"), true);
     }
     NameValueStore nameMap = new NameValueStore();
@@ -440,10 +440,10 @@ internal class ODataResponseReader : ODataService, IMetadataContentSink, IJsonRe
     // The feed's links map to columns so that paging links can be read from them.
     nameMap.s("/feed/link@rel", "link_rel");
     nameMap.s("/feed/link@href", "link_href");
-    if (!StringHelper.GD(args.GetVariable("repeatpath"))) {
+    if (!StringHelper.IsNullOrEmpty(args.GetVariable("repeatpath"))) {
       repeatPaths.Add(args.GetVariable("repeatpath"));
     } else {
-      if (!StringHelper.GD(PushOnNavigation)) {
+      if (!StringHelper.IsNullOrEmpty(PushOnNavigation)) {
         if (parentType.Equals("EntitySet")) {
           if (navigationType.Equals("Collection")) {
             subRepeatPaths.Add("/feed/entry/link/inline/feed/entry");

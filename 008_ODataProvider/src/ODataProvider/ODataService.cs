@@ -31,19 +31,19 @@ namespace ODataProvider {
 		/// <param name="con"></param>
 		public ODataService(CommandArguments con) {
 			this.Context = con;
-			if (!StringHelper.GD(Context.GetVariable("DateTimeFormat"))) {
+			if (!StringHelper.IsNullOrEmpty(Context.GetVariable("DateTimeFormat"))) {
 				this.DateTimeFormat = Context.GetVariable("DateTimeFormat");
 			}
-			if (!StringHelper.GD(Context.GetVariable("DateFormat"))) {
+			if (!StringHelper.IsNullOrEmpty(Context.GetVariable("DateFormat"))) {
 				DateFormat = Context.GetVariable("DateFormat");
 			}
-			if (!StringHelper.GD(Context.GetVariable("DateTimeOffsetFormat"))) {
+			if (!StringHelper.IsNullOrEmpty(Context.GetVariable("DateTimeOffsetFormat"))) {
 				this.DateTimeOffsetFormat = Context.GetVariable("DateTimeOffsetFormat");
 			}
-			if (!StringHelper.GD(Context.GetVariable("ConvertToTimezone"))) {
+			if (!StringHelper.IsNullOrEmpty(Context.GetVariable("ConvertToTimezone"))) {
 				TimezoneConversion = Context.GetVariable("ConvertToTimezone");
 			}
-			if (!StringHelper.GD(Context.GetVariable("useidurl"))) {
+			if (!StringHelper.IsNullOrEmpty(Context.GetVariable("useidurl"))) {
 				UseIdUrl = StringHelper.ToBool(Context.GetVariable("useidurl"), UseIdUrl);
 			}
 		}
@@ -55,7 +55,7 @@ namespace ODataProvider {
 			HttpRequest rText = new HttpRequest(Context.GetVariables());
 			string count = Context.GetVariable("count");
 
-			if (StringHelper.GD(httpmethod)) {
+			if (StringHelper.IsNullOrEmpty(httpmethod)) {
 				httpmethod = "GET";
 			} else {
 				httpmethod = httpmethod.ToUpper();
@@ -67,7 +67,7 @@ namespace ODataProvider {
 			if (queryType.Equals("search") 
 				|| queryType.Equals("id") 
 				|| queryType.Equals("entityhref")) {
-				if (!StringHelper.GD(this.ServiceRoot)) {
+				if (!StringHelper.IsNullOrEmpty(this.ServiceRoot)) {
 					outputTables = BuildUrl(this.ServiceRoot, queryType);
 				} else {
 					outputTables = BuildUrl(outputTables, queryType);
@@ -80,7 +80,7 @@ namespace ODataProvider {
 
 			// This runs after the URL has been built, so "baseurl" only affects ServiceRoot for
 			// later calls, not the request being sent now.
-			if (StringHelper.GD(this.ServiceRoot) && !StringHelper.GD(Context.GetVariable("baseurl"))) {
+			if (StringHelper.IsNullOrEmpty(this.ServiceRoot) && !StringHelper.IsNullOrEmpty(Context.GetVariable("baseurl"))) {
 				this.ServiceRoot = Context.GetVariable("baseurl");
 			}
 
@@ -96,22 +96,22 @@ namespace ODataProvider {
 				rlog.IsStreaming = true;
 			}
 
-			if (!StringHelper.GD(Context.GetVariable("collectionformat"))) {
+			if (!StringHelper.IsNullOrEmpty(Context.GetVariable("collectionformat"))) {
 				rlog.CollectionFormat = Context.GetVariable("collectionformat").ToLower();
 			}
 
-			if (!StringHelper.GD(Context.GetVariable("pushOnNavigation"))) {
+			if (!StringHelper.IsNullOrEmpty(Context.GetVariable("pushOnNavigation"))) {
 				rlog.PushOnNavigation = Context.GetVariable("pushOnNavigation");
 			}
 
 			//add accept header
-			if (!(!StringHelper.GD(count) && count.ToLower().Equals("countonly"))) {
+			if (!(!StringHelper.IsNullOrEmpty(count) && count.ToLower().Equals("countonly"))) {
 				AddResponseHeader(rText);
 			}
 			AddODataVersion(rText);
 			outputTables = StringHelper.Replace(outputTables, "&apos;", "'");
 			string pd = Context.GetVariable("postdata");
-			if (StringHelper.GD(pd))
+			if (StringHelper.IsNullOrEmpty(pd))
 				pd = "";
 
 			ResponseBuffer r = null;
@@ -133,7 +133,7 @@ namespace ODataProvider {
 			byte[] b = r.Payload;
 
 			//check to see if we are only supposed to return the count:
-			if (!StringHelper.GD(count) && count.ToLower().Equals("countonly")) {
+			if (!StringHelper.IsNullOrEmpty(count) && count.ToLower().Equals("countonly")) {
 				int skipCount = 0;
 				if (r.Payload.Length >= 3) {
 					// The count-only reply is read as raw bytes; a leading UTF-8 byte order mark
@@ -172,15 +172,15 @@ namespace ODataProvider {
 			r.SetPayloadFormat(this.PayloadFormat);
 			r.SetResolveTargets(success);
 
-			if (!StringHelper.GD(Context.GetVariable("_metadatafile"))) {
+			if (!StringHelper.IsNullOrEmpty(Context.GetVariable("_metadatafile"))) {
 				r.OnValueChanged(Context.GetVariable("_metadatafile"));
 				r.FinalizeModel();
 			} else {
 				//set the url for the metadata endpoint
 				string murl = "";
-				if (!StringHelper.GD(Context.GetVariable("_odataserviceurl"))) {
+				if (!StringHelper.IsNullOrEmpty(Context.GetVariable("_odataserviceurl"))) {
 					murl = BuildUrl(Context.GetVariable("_odataserviceurl"), "metadata");
-				} else if (!StringHelper.GD(this.ServiceRoot)) {
+				} else if (!StringHelper.IsNullOrEmpty(this.ServiceRoot)) {
 					murl = BuildUrl(this.ServiceRoot, "metadata");
 				} else {
 					murl = BuildUrl(Context.GetVariable("url"), "metadata");
@@ -214,16 +214,16 @@ namespace ODataProvider {
 			
 			//Lets make sure the full URL is specified
 			string outputTables = "";
-			if (!StringHelper.GD(Context.GetVariable("_odataserviceurl"))) {
+			if (!StringHelper.IsNullOrEmpty(Context.GetVariable("_odataserviceurl"))) {
 				outputTables = Context.GetVariable("_odataserviceurl");
-			} else if (!StringHelper.GD(this.ServiceRoot)) {
+			} else if (!StringHelper.IsNullOrEmpty(this.ServiceRoot)) {
 				outputTables = ValidateURL(this.ServiceRoot);
 			} else {
 				outputTables = ValidateURL(Context.GetVariable("url"));
 			}
 
 			//Update the odataserviceurl in case user didnt use baseurl
-			if (StringHelper.GD(ServiceRoot)) {
+			if (StringHelper.IsNullOrEmpty(ServiceRoot)) {
 				this.ServiceRoot = outputTables;
 			}
 
@@ -247,7 +247,7 @@ namespace ODataProvider {
 
 			string orig_url = "";
 
-			if (!StringHelper.GD(Context.GetVariable("customurlparams"))) {
+			if (!StringHelper.IsNullOrEmpty(Context.GetVariable("customurlparams"))) {
 				outputTables = outputTables + "?" + Context.GetVariable("customurlparams");
 			}
 
@@ -301,7 +301,7 @@ namespace ODataProvider {
 			}
 			
 			//reset httpmethod if it is null
-			if (StringHelper.GD(httpmethod)) {
+			if (StringHelper.IsNullOrEmpty(httpmethod)) {
 				httpmethod = "POST";
 			} else {
 				httpmethod = httpmethod.ToUpper();
@@ -309,7 +309,7 @@ namespace ODataProvider {
 
 			//Construct the url
 			string outputTables = "";
-			if (!StringHelper.GD(this.ServiceRoot)) {
+			if (!StringHelper.IsNullOrEmpty(this.ServiceRoot)) {
 
 				outputTables = BuildUrl(this.ServiceRoot, "insert");
 			} else {
@@ -337,7 +337,7 @@ namespace ODataProvider {
 				rText.lJ("application/json");
 			}
 
-			if (StringHelper.GD(pd)) {
+			if (StringHelper.IsNullOrEmpty(pd)) {
 				if (this.PayloadFormat.Equals("ATOM") || this.PayloadFormat.Equals("XML")) {
 					pd = ODataFormatter.BuildEntryXml("", prefix, "", Context.GetVariable("schemanamespace"), Context.GetVariable("entityname"), PropertyDefinitions, ODataVersion, DateFormat, DateTimeFormat, DateTimeOffsetFormat, TimezoneConversion, "insert");
 				} else {
@@ -348,7 +348,7 @@ namespace ODataProvider {
 			ODataResponseReader rlog = new ODataResponseReader(Context);
 			rlog.Enabled = true;
 
-			if (!StringHelper.GD(Context.GetVariable("collectionformat"))) {
+			if (!StringHelper.IsNullOrEmpty(Context.GetVariable("collectionformat"))) {
 				rlog.CollectionFormat = Context.GetVariable("collectionformat").ToLower();
 			}
 
@@ -389,7 +389,7 @@ namespace ODataProvider {
 			}
 			
 			//reset httpmethod if it is null
-			if (StringHelper.GD(httpmethod)) {
+			if (StringHelper.IsNullOrEmpty(httpmethod)) {
 				if (this.ODataVersion >= 3) {
 					httpmethod = "PATCH";
 				} else {
@@ -402,13 +402,13 @@ namespace ODataProvider {
 
 			//Construct the url
 			string outputTables = "";
-			if (!StringHelper.GD(Context.GetVariable("id"))) {
+			if (!StringHelper.IsNullOrEmpty(Context.GetVariable("id"))) {
 				outputTables = ValidateURL(Context.GetVariable("id"));
 			} else {
 				throw new ClientException("You must specify the id in order to perform an update operation.");
 			}
 
-			if (!StringHelper.GD(Context.GetVariable("customurlparams"))) {
+			if (!StringHelper.IsNullOrEmpty(Context.GetVariable("customurlparams"))) {
 				outputTables = outputTables + "?" + Context.GetVariable("customurlparams");
 			}
 			//add auth
@@ -424,14 +424,14 @@ namespace ODataProvider {
 
 			bool useeTags = true;
 
-			if (!StringHelper.GD(Context.GetVariable("useetags"))) {
+			if (!StringHelper.IsNullOrEmpty(Context.GetVariable("useetags"))) {
 				useeTags = BooleanParser.IsTrue(Context.GetVariable("useetags"));
 			}
 
 			// ETags are on by default; without a stored etag, If-Match "*" is sent, which matches
 			// any current version, so the change is made without a concurrency check.
 			if (useeTags) {
-				if (!StringHelper.GD(Context.GetVariable("etag"))) {
+				if (!StringHelper.IsNullOrEmpty(Context.GetVariable("etag"))) {
 					rText.W("If-Match", Context.GetVariable("etag"));
 				} else {
 					rText.W("If-Match", "*");
@@ -454,7 +454,7 @@ namespace ODataProvider {
 			}
 			
 			//Construct the post data or content (when none is given)
-			if (StringHelper.GD(pd)) {
+			if (StringHelper.IsNullOrEmpty(pd)) {
 				if (this.PayloadFormat.Equals("ATOM") || this.PayloadFormat.Equals("XML")) {
 					// XML updates pass the entity URL into the entry; JSON updates pass none and
 					// use the "insert" mode.
@@ -486,7 +486,7 @@ namespace ODataProvider {
 			string outputTables = "";
 			
 			//reset httpmethod if it is null
-			if (StringHelper.GD(httpmethod)) {
+			if (StringHelper.IsNullOrEmpty(httpmethod)) {
 				httpmethod = "DELETE";
 			} else {
 				httpmethod = httpmethod.ToUpper();
@@ -494,13 +494,13 @@ namespace ODataProvider {
 			
 			//Construct the url
 			
-			if (!StringHelper.GD(Context.GetVariable("id"))) {
+			if (!StringHelper.IsNullOrEmpty(Context.GetVariable("id"))) {
 				outputTables = ValidateURL(Context.GetVariable("id"));
 			} else {
 				throw new ClientException("You must specify the id in order to perform a delete operation.");
 			}
 			
-			if (!StringHelper.GD(Context.GetVariable("customurlparams"))) {
+			if (!StringHelper.IsNullOrEmpty(Context.GetVariable("customurlparams"))) {
 				outputTables = outputTables + "?" + Context.GetVariable("customurlparams");
 			}
 
@@ -510,12 +510,12 @@ namespace ODataProvider {
 
 			bool useeTags = true;
 
-			if (!StringHelper.GD(Context.GetVariable("useetags"))) {
+			if (!StringHelper.IsNullOrEmpty(Context.GetVariable("useetags"))) {
 				useeTags = BooleanParser.IsTrue(Context.GetVariable("useetags"));
 			}
 
 			if (useeTags) {
-				if (!StringHelper.GD(Context.GetVariable("etag"))) {
+				if (!StringHelper.IsNullOrEmpty(Context.GetVariable("etag"))) {
 					rText.W("If-Match", Context.GetVariable("etag"));
 				} else {
 					rText.W("If-Match", "*");
@@ -537,7 +537,7 @@ namespace ODataProvider {
 			string outputTables = "";
 
 			//Construct the url - Ex: http://foo.example/Northwind.svc/$batch?customurlparams
-			if (!StringHelper.GD(this.ServiceRoot)) {
+			if (!StringHelper.IsNullOrEmpty(this.ServiceRoot)) {
 				// The batch endpoint is "$batch" under the root, with exactly one '/' between
 				// them.
 				outputTables = this.ServiceRoot + (this.ServiceRoot.EndsWith("/") ? "" : "/") + "$batch";
@@ -546,12 +546,12 @@ namespace ODataProvider {
 			}
 
 			//Add additional URL parameters here like $format
-			if (!StringHelper.GD(Context.GetVariable("customurlparams"))) {
+			if (!StringHelper.IsNullOrEmpty(Context.GetVariable("customurlparams"))) {
 				outputTables = outputTables + "?" + Context.GetVariable("customurlparams");
 			}
 
 			bool continueOnError = false;
-			if (!StringHelper.GD(Context.GetVariable("continueonerror"))) {
+			if (!StringHelper.IsNullOrEmpty(Context.GetVariable("continueonerror"))) {
 				continueOnError = StringHelper.ToBool(Context.GetVariable("continueonerror"), false);
 			}
 
@@ -614,16 +614,16 @@ namespace ODataProvider {
 
 				// With continue-on-error, a failed part becomes an "error_message" row; otherwise
 				// the first error throws and the rest are not processed.
-				if (!StringHelper.GD(cex) && continueOnError) {
+				if (!StringHelper.IsNullOrEmpty(cex) && continueOnError) {
 					Context.SetProperty("error_message", cex);
 					Context.PushResult();
 				} else {
-					if (!StringHelper.GD(cex)) {
+					if (!StringHelper.IsNullOrEmpty(cex)) {
 						throw new ClientException(cex);
 					}
 					// An empty part body, or just a line break, means the operation succeeded with
 					// no content.
-					if (StringHelper.GD(response) || response.Equals("\r\n")) {
+					if (StringHelper.IsNullOrEmpty(response) || response.Equals("\r\n")) {
 						Context.SetProperty("success", "true");
 						Context.PushResult();
 					} else {
@@ -653,7 +653,7 @@ namespace ODataProvider {
 			//And POST DATA
 			url = StringHelper.Replace(url, "&apos;", "'");
 			string pd = Context.GetVariable("postdata");
-			if (StringHelper.GD(pd))
+			if (StringHelper.IsNullOrEmpty(pd))
 				pd = "";
 
 			if (this.PayloadFormat.Equals("ATOM") || this.PayloadFormat.Equals("XML")) {
@@ -740,7 +740,7 @@ namespace ODataProvider {
 				uri = url + resourcename + "/$ref/";
 			}
 			string httpmethod = "POST";
-			if (!StringHelper.GD(Context.GetVariable("method"))) {
+			if (!StringHelper.IsNullOrEmpty(Context.GetVariable("method"))) {
 				httpmethod = Context.GetVariable("method");
 			}
 
@@ -781,7 +781,7 @@ namespace ODataProvider {
 			if (ODataVersion >= 4) {
 				// In OData 4, the link to delete is picked with "?$id=" on the $ref of
 				// "destinationentityset"; with no resource name the whole $ref is deleted.
-				uri = url + Context.GetVariable("destinationentityset") + "/$ref" + (StringHelper.GD(resourcename) ? "" : "?$id=" + resourcename);
+				uri = url + Context.GetVariable("destinationentityset") + "/$ref" + (StringHelper.IsNullOrEmpty(resourcename) ? "" : "?$id=" + resourcename);
 			}
 
 			rText.iO(uri);
@@ -819,23 +819,23 @@ namespace ODataProvider {
 
 			if (querytype.Equals("metadata")) {
 				queryString = outputTables + "$metadata";
-				if (!StringHelper.GD(Context.GetVariable("customurlparams"))) {
+				if (!StringHelper.IsNullOrEmpty(Context.GetVariable("customurlparams"))) {
 					queryString = queryString + "?" + Context.GetVariable("customurlparams");
 				}
 			} else if (querytype.Equals("insert")) {
 				queryString = outputTables + StringHelper.UrlEncode(Context.GetVariable("entityset"));
-				if (!StringHelper.GD(Context.GetVariable("customurlparams"))) {
+				if (!StringHelper.IsNullOrEmpty(Context.GetVariable("customurlparams"))) {
 					queryString = queryString + "?" + Context.GetVariable("customurlparams");
 				}
 			} else if (querytype.Equals("search") || querytype.Equals("id") || querytype.Equals("entityhref")) {
 
 				//If direct url is specified - return it
-				if (!StringHelper.GD(Context.GetVariable("directurl"))) {
+				if (!StringHelper.IsNullOrEmpty(Context.GetVariable("directurl"))) {
 					queryString = this.ValidateURL(Context.GetVariable("directurl"));
 				} else {
 					string prefix = "";
 					string expandClause = "";
-					if (!StringHelper.GD(Context.GetVariable("expand"))) {
+					if (!StringHelper.IsNullOrEmpty(Context.GetVariable("expand"))) {
 						expandClause = Context.GetVariable("expand");
 						// The code assumes an "Inline" prefix of 6 letters, and every further
 						// ",Inline" is removed, e.g. "InlineOrders,InlineItems" becomes
@@ -856,7 +856,7 @@ namespace ODataProvider {
 							prefix = outputTables;
 						} else {
 							//Here we will get the entityset and key:value pairs - this defines our query
-							if (StringHelper.GD(Context.GetVariable("entityset"))) {
+							if (StringHelper.IsNullOrEmpty(Context.GetVariable("entityset"))) {
 								throw new ClientException("Either specify a directurl, or enter the entityset and url to the Odata services file.");
 							}
 
@@ -865,7 +865,7 @@ namespace ODataProvider {
 
 						// Count-only targets "{entityset}/$count" and, below, leaves out orderby,
 						// skip, top and expand, which a count does not use.
-						if (!StringHelper.GD(count) && count.ToLower().Equals("countonly")) {
+						if (!StringHelper.IsNullOrEmpty(count) && count.ToLower().Equals("countonly")) {
 							//In this case I need to hardcode this for a count only request
 							prefix += "/$count?";
 						} else {
@@ -874,7 +874,7 @@ namespace ODataProvider {
 
 						// An inline count is "$count=true" for v4 and "$inlinecount=allpages"
 						// before that.
-						if (!StringHelper.GD(count) && count.ToLower().Equals("inlinecount")) {
+						if (!StringHelper.IsNullOrEmpty(count) && count.ToLower().Equals("inlinecount")) {
 							if (ODataVersion >= 4) {
 								prefix += "$count=true&";
 							} else {
@@ -884,12 +884,12 @@ namespace ODataProvider {
 
 						//BEGIN PROTOCOL PARAMS
 						//if apply was set and is not null
-						if (!StringHelper.GD(Context.GetVariable("apply"))) {
+						if (!StringHelper.IsNullOrEmpty(Context.GetVariable("apply"))) {
 							prefix = prefix + "$apply=" + Context.GetVariable("apply") + "&";
 						}
 
 						//if select was set and is not null
-						if (!StringHelper.GD(Context.GetVariable("select"))) {
+						if (!StringHelper.IsNullOrEmpty(Context.GetVariable("select"))) {
 							//This is a workaround to address the limitations of having long URLs
 							if (Context.GetVariable("select").Length < StringHelper.ToInt(Context.GetVariable("maxselectlength"), 1000)) {
 								prefix = prefix + "$select=" + StringHelper.UrlEncode(StringHelper.Replace(Context.GetVariable("select"), " ", "")) + "&";
@@ -897,32 +897,32 @@ namespace ODataProvider {
 						}
 
 						//if filter was set and is not null
-						if (!StringHelper.GD(Context.GetVariable("filter"))) {
+						if (!StringHelper.IsNullOrEmpty(Context.GetVariable("filter"))) {
 							prefix = prefix + "$filter=" + StringHelper.UrlEncode(Context.GetVariable("filter")) + "&";
 						}
 
 						//if orderby was set and is not null
-						if (!StringHelper.GD(Context.GetVariable("orderby")) && !count.ToLower().Equals("countonly")) {
+						if (!StringHelper.IsNullOrEmpty(Context.GetVariable("orderby")) && !count.ToLower().Equals("countonly")) {
 							prefix = prefix + "$orderby=" + StringHelper.UrlEncode(Context.GetVariable("orderby")) + "&";
 						}
 
 						//if skip was set and is not null
-						if (!StringHelper.GD(Context.GetVariable("skip")) && !count.ToLower().Equals("countonly")) {
+						if (!StringHelper.IsNullOrEmpty(Context.GetVariable("skip")) && !count.ToLower().Equals("countonly")) {
 							prefix = prefix + "$skip=" + StringHelper.UrlEncode(StringHelper.Replace(Context.GetVariable("skip"), " ", "")) + "&";
 						}
 
 						//if top was set and is not null
-						if (!StringHelper.GD(Context.GetVariable("top")) && !count.ToLower().Equals("countonly")) {
+						if (!StringHelper.IsNullOrEmpty(Context.GetVariable("top")) && !count.ToLower().Equals("countonly")) {
 							prefix = prefix + "$top=" + StringHelper.UrlEncode(StringHelper.Replace(Context.GetVariable("top"), " ", "")) + "&";
 						}
 					}
 					//Expand clause valid even if using idtype search method
-					if (!StringHelper.GD(expandClause) && !count.ToLower().Equals("countonly")) {
+					if (!StringHelper.IsNullOrEmpty(expandClause) && !count.ToLower().Equals("countonly")) {
 						prefix = prefix + "$expand=" + StringHelper.UrlEncode(expandClause) + "&";
 					}
 
 					//Other URL params if needed - make sure it starts with a &
-					if (!StringHelper.GD(Context.GetVariable("customqueryoptions"))) {
+					if (!StringHelper.IsNullOrEmpty(Context.GetVariable("customqueryoptions"))) {
 						string custom = Context.GetVariable("customqueryoptions");
 						if (custom.StartsWith("&")) {
 							custom = TextHelper.Substring(custom, 1, custom.Length - 1);
@@ -932,11 +932,11 @@ namespace ODataProvider {
 
 					// "customurlparams" and "skiptoken" are added as given with no '&' in front,
 					// so they must supply their own separator.
-					if (!StringHelper.GD(Context.GetVariable("customurlparams"))) {
+					if (!StringHelper.IsNullOrEmpty(Context.GetVariable("customurlparams"))) {
 						prefix += Context.GetVariable("customurlparams");
 					}
 
-					if (!StringHelper.GD(Context.GetVariable("skiptoken"))) {
+					if (!StringHelper.IsNullOrEmpty(Context.GetVariable("skiptoken"))) {
 						prefix += Context.GetVariable("skiptoken");
 					}
 
@@ -981,7 +981,7 @@ namespace ODataProvider {
 			
 			HttpResponseHandler dmxp = null;
 			try {
-				bool hasToken = !StringHelper.GD(Context.GetVariable("token")) || !StringHelper.GD(Context.GetVariable("oauthaccesstoken"));
+				bool hasToken = !StringHelper.IsNullOrEmpty(Context.GetVariable("token")) || !StringHelper.IsNullOrEmpty(Context.GetVariable("oauthaccesstoken"));
 				if (hasToken) {
 					BuilderState attributes = this.Context.CreateItem();
 					StringHelper.jL(Context.GetVariables(), attributes, false);
@@ -1020,7 +1020,7 @@ namespace ODataProvider {
 				string count = this.Context.GetVariable("count");
 
 				//check to see if we are only supposed to return the count:
-				if (!StringHelper.GD(count) && count.ToLower().Equals("countonly")) {
+				if (!StringHelper.IsNullOrEmpty(count) && count.ToLower().Equals("countonly")) {
 					HttpExecutor cGX = new HttpExecutor();
 					rtnBot.Payload = cGX.h(bot, restVerb);
 				} else if (outputAsString) {
@@ -1039,7 +1039,7 @@ namespace ODataProvider {
 				//search for other keyNotFoundExceptions
 				for (int k = 0; k < this.Context.GetVariableIndex("keynotfoundmessage"); k++) {
 					string msg = Context.GetVariableAt("keynotfoundmessage", k);
-					if (!StringHelper.GD(msg) && StringHelper.jW(StringHelper.GetMessage(ex), msg, true)) {
+					if (!StringHelper.IsNullOrEmpty(msg) && StringHelper.jW(StringHelper.GetMessage(ex), msg, true)) {
 						throw new ConnectorFaultException(StringHelper.GetMessage(ex));
 					}
 				}
@@ -1075,7 +1075,7 @@ namespace ODataProvider {
 		/// </summary>
 		/// <param name="ge"></param>
 		private void setEncoding(string ge) {
-			if (!StringHelper.GD(ge)) {
+			if (!StringHelper.IsNullOrEmpty(ge)) {
 				this.Charset = ge;
 			}
 		}
@@ -1083,7 +1083,7 @@ namespace ODataProvider {
 		/// <param name="con"></param>
 		/// <returns></returns>
 		private string GetLink(CommandArguments con) {
-			return (!StringHelper.GD(con.GetVariable("link")) ? con.GetVariable("link") : "");
+			return (!StringHelper.IsNullOrEmpty(con.GetVariable("link")) ? con.GetVariable("link") : "");
 		}
 		#endregion
 
@@ -1242,7 +1242,7 @@ namespace ODataProvider {
 		}
 
 		public void SetODataVersion(string oVersion) {
-			if (!StringHelper.GD(oVersion)) {
+			if (!StringHelper.IsNullOrEmpty(oVersion)) {
 				// Text after ';' is dropped, e.g. "3.0;NetFx" gives 3.0; "auto" maps to -1.
 				if (oVersion.IndexOf(';') > 0) {
 					oVersion = TextHelper.Substring(oVersion, 0, oVersion.IndexOf(';'));
@@ -1266,7 +1266,7 @@ namespace ODataProvider {
 
 		protected internal void WriteLog(int logLevel, string message) {
 			// Logging needs both a log file and a verbosity at least as high as the message level.
-			if (StringHelper.GD(Context.GetVariable("logfile")) || StringHelper.GD(Context.GetVariable("verbosity")) || StringHelper.ToInt(Context.GetVariable("verbosity"), 1) < logLevel) {
+			if (StringHelper.IsNullOrEmpty(Context.GetVariable("logfile")) || StringHelper.IsNullOrEmpty(Context.GetVariable("verbosity")) || StringHelper.ToInt(Context.GetVariable("verbosity"), 1) < logLevel) {
 				return;
 			}
 			Logger nlog = Logger.V(Context.GetVariable("logfile"));

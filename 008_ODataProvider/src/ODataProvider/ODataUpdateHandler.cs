@@ -19,11 +19,11 @@ namespace ODataProvider {
       bool condition = parser.GetUpdate() == null || parser.GetUpdate().GetSelect() != null;
       if (!condition) {
         try {
-          condition = StringHelper.GD(Connection.GetConnectionProperty("UpdateHTTPMethod"));
+          condition = StringHelper.IsNullOrEmpty(Connection.GetConnectionProperty("UpdateHTTPMethod"));
           if (!condition) {
             RequestData.AI("httpmethod", Connection.GetConnectionProperty("UpdateHTTPMethod"));
           } else {
-            condition = StringHelper.GD(HttpMethod);
+            condition = StringHelper.IsNullOrEmpty(HttpMethod);
             if (!condition) { RequestData.AI("", HttpMethod); }
           }
           ExecuteInsert(args, ColumnMap, new DeleteOperation(), EntitySetName, "", EntityKind, "update");
@@ -44,7 +44,7 @@ namespace ODataProvider {
       RequestData.AI("useidurl", UseIdUrl.ToString());
       EvdeFen.Sql.SqlParser parser = (EvdeFen.Sql.SqlParser)args.GetContextProperty("query");
       //the option needed to override batch IDs for reproducable tests
-      Boolean useFixedIds = !StringHelper.GD(Connection.GetConnectionProperty("HTTPTestFile"));
+      Boolean useFixedIds = !StringHelper.IsNullOrEmpty(Connection.GetConnectionProperty("HTTPTestFile"));
       String batchId = useFixedIds ? "guid" : Guid.NewGuid().ToString();
       CamlStringBuilder batch = new CamlStringBuilder();
       batch.vQ("--batch_" + batchId + "\r\n");
@@ -73,7 +73,7 @@ namespace ODataProvider {
       BuilderState[] result = null;
 
       try {
-        if (!StringHelper.GD(sourceTblName)) {
+        if (!StringHelper.IsNullOrEmpty(sourceTblName)) {
           result = connectionInfo.i(sourceTblName);
         }
       } catch (Exception ex) {
@@ -83,9 +83,9 @@ namespace ODataProvider {
       //Build the batch
       EventQueue batchArray = new EventQueue();
 
-      condition = !StringHelper.GD(HttpMethod);
+      condition = !StringHelper.IsNullOrEmpty(HttpMethod);
       if (!condition) { HttpMethod = GetODataVersionNumber() >= 3 ? "PATCH" : "PUT"; }
-      condition = StringHelper.GD(Connection.GetConnectionProperty("UpdateHTTPMethod"));
+      condition = StringHelper.IsNullOrEmpty(Connection.GetConnectionProperty("UpdateHTTPMethod"));
       if (!condition) { HttpMethod = StringHelper.ToUpperCase(Connection.GetConnectionProperty("UpdateHTTPMethod")); }
       if (result.Length > 0) {
         string[] keyArr = result[0].GetValues("*");
@@ -115,7 +115,7 @@ namespace ODataProvider {
 
           condition = UseETags;
           if (condition) {
-            batch.vQ(StringHelper.GD(etag) ? "If-Match: *\r\n" : "If-Match: " + etag + "\r\n");
+            batch.vQ(StringHelper.IsNullOrEmpty(etag) ? "If-Match: *\r\n" : "If-Match: " + etag + "\r\n");
           }
           condition = UseIdUrl;
           if (!(condition)) {
@@ -135,7 +135,7 @@ namespace ODataProvider {
           }
           string payload = this.SerializeEntity(result[i], contentType, version, connectionBuilder, dictionary, aliasMap, keyArr, "", "update");
 
-          condition = StringHelper.GD(payload) || !contentType.Contains("xml");
+          condition = StringHelper.IsNullOrEmpty(payload) || !contentType.Contains("xml");
           if (!condition) {
             payload = "<?xml version=\"1.0\" encoding=\"utf-8\" standalone=\"yes\"?>\r\n" + payload;
           }
@@ -186,9 +186,9 @@ namespace ODataProvider {
         BuilderState response = results[i];
         String errorMessage = response.GetValue("error_message");
         resultRow.AI("ErrorMessage", errorMessage);
-        resultRow.AI("Success", StringHelper.GD(errorMessage) ? "True" : "False");
+        resultRow.AI("Success", StringHelper.IsNullOrEmpty(errorMessage) ? "True" : "False");
         for (int index = 0; index < identcolumnnames.Length; index++) {
-          if (!StringHelper.GD(identcolumnnames[index])) {
+          if (!StringHelper.IsNullOrEmpty(identcolumnnames[index])) {
             resultRow.AI(identcolumnnames[index], (string)idents.r(identcolumnnames[index]));
           }
         }

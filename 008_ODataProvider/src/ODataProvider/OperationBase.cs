@@ -7,12 +7,12 @@ namespace ODataProvider
 
         protected internal void ApplyCommonSettings(CommandArguments args)
         {
-            bool flag = StringHelper.GD(args.GetVariable("odataversion"));
+            bool flag = StringHelper.IsNullOrEmpty(args.GetVariable("odataversion"));
             if (!flag)
             {
                 this.helper.SetODataVersion(args.GetVariable("odataversion"));
             }
-            flag = StringHelper.GD(args.GetVariable("format"));
+            flag = StringHelper.IsNullOrEmpty(args.GetVariable("format"));
             if (!flag)
             {
                 this.helper.SetPayloadFormat(args.GetVariable("format"));

@@ -23,9 +23,9 @@ namespace ODataProvider {
 		if (mode == EnabledValue) {
 			if (ParseIntOrDefault(p0.GetConnectionProperty("MaxThreads"), 5) <= 1)
 				return DisabledValue;
-			if (!StringHelper.GD(p0.GetConnectionProperty("HTTPTestFile")))
+			if (!StringHelper.IsNullOrEmpty(p0.GetConnectionProperty("HTTPTestFile")))
 				return DisabledValue;
-			if (!StringHelper.GD(p0.GetConnectionProperty("GenerateHTTPTestFile")))
+			if (!StringHelper.IsNullOrEmpty(p0.GetConnectionProperty("GenerateHTTPTestFile")))
 				return DisabledValue;
 			var n = p1.GetQuery().GetStatementType();
 			if (n != StatementType.SELECT && n != StatementType.GETDELETED)

@@ -73,7 +73,7 @@ namespace ODataProvider{
 			{
 				TableInfo tableInfo = ColumnProvider.t(bdk, null, null, sqlTable.GetName(), true, false);
 				string extraInfo = tableInfo.GetExtraInfo("other:TableKind");
-				bool flag2 = !StringHelper.GD(extraInfo) && extraInfo.Equals("navigation_set");
+				bool flag2 = !StringHelper.IsNullOrEmpty(extraInfo) && extraInfo.Equals("navigation_set");
 				if (flag2)
 				{
 					flag = false;
@@ -119,7 +119,7 @@ namespace ODataProvider{
 			{
 				string value = ODataQueryTranslator.ResolveOrderByTerm(b, tableMetadata, "", tableKind, isComplete, aggregationFormulas, aliasMap);
 
-				bool isEmpty = StringHelper.GD(value);
+				bool isEmpty = StringHelper.IsNullOrEmpty(value);
 				if (isEmpty)
 				{
 					result = false;

@@ -19,10 +19,10 @@ internal class RefreshOAuthToken : ConnectionCommandBase,IRequestEvents {
       String realm = OAuthAuthorizeAction.ExtractRealm(args,args.GetVariable("siteURL"));
       // Host and realm are both checked before use, since each is built into the token URL and the
       // parameters.
-      if (StringHelper.GD(host)) {
+      if (StringHelper.IsNullOrEmpty(host)) {
         throw new CompileException("SharePoint Exception","Retrieving SharePoint host name failed.");
       }
-      if (StringHelper.GD(realm)) {
+      if (StringHelper.IsNullOrEmpty(realm)) {
         throw new CompileException("SharePoint Exception","Retrieving SharePoint realm failed.");
       }
       auth.SetAccessTokenUrl(StringHelper.Format(OAuthAuthorizeAction.AuthorizeUrlTemplate,new string[] { realm }));

@@ -160,13 +160,13 @@ internal abstract class RequestBase : ProtocolBase
 				}
 			}
 			string timeout = args.GetVariable("timeout");
-			if (!StringHelper.GD(timeout))
+			if (!StringHelper.IsNullOrEmpty(timeout))
 			{
 				this.Timeout = StringHelper.e(args, "timeout", "http");
 			}
 			ProxyServer = args.GetVariable("proxy_server");
 			ProxyAuto = args.GetVariable("proxy_auto");
-			if (StringHelper.GD(ProxyAuto))
+			if (StringHelper.IsNullOrEmpty(ProxyAuto))
 			{
 				ProxyAuto = "false";
 			}
@@ -174,7 +174,7 @@ internal abstract class RequestBase : ProtocolBase
 			{
 				ProxyAuto = ProxyAuto.ToLower();
 			}
-			if (StringHelper.GD(ProxyServer) || ProxyAuto.Equals("true")) { }
+			if (StringHelper.IsNullOrEmpty(ProxyServer) || ProxyAuto.Equals("true")) { }
 			else
 			{
 				this.ProxyPort = StringHelper.e(args, "proxy_port", "http");
@@ -190,7 +190,7 @@ internal abstract class RequestBase : ProtocolBase
 			}
 			string firewallServer = args.GetVariable("firewall_server");
 			this.SetFirewallServer(firewallServer);
-			if (!StringHelper.GD(firewallServer))
+			if (!StringHelper.IsNullOrEmpty(firewallServer))
 			{
 				this.SetFirewallPort(StringHelper.e(args, "firewall_port", "http"));
 				SetFirewallUser(args.GetVariable("firewall_user"));
@@ -199,7 +199,7 @@ internal abstract class RequestBase : ProtocolBase
 			}
 			Method = args.GetVariable("method");
 			string followRedirects = args.GetVariable("followredirects");
-			if (StringHelper.GD(followRedirects))
+			if (StringHelper.IsNullOrEmpty(followRedirects))
 			{
 				FollowRedirects = true;
 			}
@@ -212,21 +212,21 @@ internal abstract class RequestBase : ProtocolBase
 			this.SetBody(args.GetVariable("data"));
 			SetHttpVersion(args.GetVariable(""));
 			EncodingType = args.GetVariable("enctype");
-			if (StringHelper.GD(EncodingType))
+			if (StringHelper.IsNullOrEmpty(EncodingType))
 			{
 				EncodingType = "URL";
 			}
 			string referer = args.GetVariable("referer");
-			if (!StringHelper.GD(referer))
+			if (!StringHelper.IsNullOrEmpty(referer))
 			{
 				Referer = referer;
 			}
 			string charset = args.GetVariable("charset");
-			if (!StringHelper.GD(charset))
+			if (!StringHelper.IsNullOrEmpty(charset))
 			{
 				Charset = charset;
 			}
-			if (!StringHelper.GD(args.GetVariable("verbosity")))
+			if (!StringHelper.IsNullOrEmpty(args.GetVariable("verbosity")))
 			{
 				LogFile = args.GetVariable("logfile");
 				Verbosity = StringHelper.ToInt(args.GetVariable("verbosity"), 1);
@@ -553,7 +553,7 @@ internal abstract class RequestBase : ProtocolBase
 		}
 		public void SetBody(string value)
 		{
-			if (!StringHelper.GD(value))
+			if (!StringHelper.IsNullOrEmpty(value))
 			{
 				if (value.StartsWith("file://"))
 				{

@@ -34,7 +34,7 @@ namespace ODataProvider
 		public void Write(string data)
 		{
 			// Once an error has been recorded, any further data is refused with that error.
-			if (!StringHelper.GD(errorMessage))
+			if (!StringHelper.IsNullOrEmpty(errorMessage))
 			{
 				throw new CompileException("", errorMessage);
 			}
@@ -46,7 +46,7 @@ namespace ODataProvider
 			CompileException error;
 			// An error is returned when either the code or the message is set; both are null or
 			// empty on a clean reply.
-			if (!StringHelper.GD(errorCode) || !StringHelper.GD(errorMessage))
+			if (!StringHelper.IsNullOrEmpty(errorCode) || !StringHelper.IsNullOrEmpty(errorMessage))
 			{
 				error = ErrorMessages.CreateError(errorCode, errorMessage, new object[0]);
 			}
@@ -358,7 +358,7 @@ namespace ODataProvider
 				catch (CompileException ex)
 				{
 					// Only the first parse failure is kept, so later errors cannot hide the cause.
-					if (StringHelper.GD(parser.errorMessage))
+					if (StringHelper.IsNullOrEmpty(parser.errorMessage))
 					{
 						parser.errorMessage = StringHelper.Format("The XML could not be parsed: {0}", new string[] { StringHelper.GetMessage(ex) });
 					}
@@ -391,7 +391,7 @@ namespace ODataProvider
 				}
 				catch (CompileException ex)
 				{
-					if (StringHelper.GD(parser.errorMessage))
+					if (StringHelper.IsNullOrEmpty(parser.errorMessage))
 					{
 						parser.errorMessage = StringHelper.Format("The XML could not be parsed: {0}", new string[] { StringHelper.GetMessage(ex) });
 					}

@@ -50,17 +50,17 @@ namespace ODataProvider
 		public static string BuildKey(string catalog, string schema, string table)
 		{
 			CamlStringBuilder canonicalTableName = new CamlStringBuilder();
-			if (!StringHelper.GD(catalog))
+			if (!StringHelper.IsNullOrEmpty(catalog))
 			{
 				canonicalTableName.vQ(catalog);
 			}
 			canonicalTableName.vQ("\0");
-			if (!StringHelper.GD(schema))
+			if (!StringHelper.IsNullOrEmpty(schema))
 			{
 				canonicalTableName.vQ(schema);
 			}
 			canonicalTableName.vQ("\0");
-			if (!StringHelper.GD(table))
+			if (!StringHelper.IsNullOrEmpty(table))
 			{
 				canonicalTableName.vQ(table);
 			}
@@ -681,11 +681,11 @@ namespace ODataProvider
 		private string ResolveCatalog(string catalogIn, string catalog)
 		{
 			string retVal = catalog;
-			if (StringHelper.GD(catalog))
+			if (StringHelper.IsNullOrEmpty(catalog))
 			{
 				retVal = catalogIn;
 			}
-			if (StringHelper.GD(retVal))
+			if (StringHelper.IsNullOrEmpty(retVal))
 			{
 				retVal = this.defaultCatalog;
 			}
@@ -698,11 +698,11 @@ namespace ODataProvider
 		private string ResolveSchema(string schemaIn, string schema)
 		{
 			string retVal = schema;
-			if (StringHelper.GD(schema))
+			if (StringHelper.IsNullOrEmpty(schema))
 			{
 				retVal = schemaIn;
 			}
-			if (StringHelper.GD(retVal))
+			if (StringHelper.IsNullOrEmpty(retVal))
 			{
 				retVal = this.defaultSchema;
 			}

@@ -14,7 +14,7 @@ internal class SearchEntityOperation : ODataRequestBuilder, ConnectionCommandBas
     string name = Context.GetVariable("operationname");
     if(name.Equals("odataSearch")) operation = new UrlTypeOperation();
     string sourceTable = Context.GetVariable("sourcetable");
-    if(!StringHelper.GD(sourceTable)) {
+    if(!StringHelper.IsNullOrEmpty(sourceTable)) {
       RequestData.AI("id", FormatEntityId(null, sourceTable, GetODataVersionNumber(), false, RequestData, ""));
     }
     args.CallWithCallback(operation, RequestData, this);

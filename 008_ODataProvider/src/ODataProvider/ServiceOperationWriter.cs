@@ -54,7 +54,7 @@ namespace ODataProvider
                             bool returnsComplexType = false;
                             bool returnsCollection = false;
                             string returnType = function.Catalog;
-                            if (!ODataProvider.StringHelper.GD(function.Catalog) && function.Catalog.StartsWith("Collection("))
+                            if (!ODataProvider.StringHelper.IsNullOrEmpty(function.Catalog) && function.Catalog.StartsWith("Collection("))
                             {
                                 returnsCollection = true;
                             }
@@ -65,7 +65,7 @@ namespace ODataProvider
                             }
 
                             string collectionProperty = "";
-                            if (!returnsCollection && !ODataProvider.StringHelper.GD(returnType))
+                            if (!returnsCollection && !ODataProvider.StringHelper.IsNullOrEmpty(returnType))
                             {
                                 ODataProvider.TableDefinition navigation = ODataProvider.ODataRequestBuilder.ResolveAssociationDefinition(schema, returnType);
                                 if (navigation != null)
@@ -75,11 +75,11 @@ namespace ODataProvider
                                     {
                                         foreach (ODataProvider.SortInfo nav in navigation.Columns)
                                         {
-                                            if (ODataProvider.StringHelper.GD(collectionProperty) && nav.Name.StartsWith("Collection(") && nav.Name.StartsWith("Collection(Edm.") == false)
+                                            if (ODataProvider.StringHelper.IsNullOrEmpty(collectionProperty) && nav.Name.StartsWith("Collection(") && nav.Name.StartsWith("Collection(Edm.") == false)
                                             {
                                                 collectionProperty = nav.SortKey;
                                             }
-                                            else if (!ODataProvider.StringHelper.GD(collectionProperty) && nav.Name.StartsWith("Collection(") && nav.Name.StartsWith("Collection(Edm.") == false)
+                                            else if (!ODataProvider.StringHelper.IsNullOrEmpty(collectionProperty) && nav.Name.StartsWith("Collection(") && nav.Name.StartsWith("Collection(Edm.") == false)
                                             {
                                                 collectionProperty = "";
                                                 break;
@@ -99,7 +99,7 @@ namespace ODataProvider
                                 }
                             }
                             string method = null;
-                            if (!ODataProvider.StringHelper.GD(function.Schema))
+                            if (!ODataProvider.StringHelper.IsNullOrEmpty(function.Schema))
                             {
                                 method = function.Schema;
                             }
@@ -119,7 +119,7 @@ namespace ODataProvider
                                 Context.SetProperty("other:returnscomplextype", "true");
                                 Context.SetProperty("", collectionProperty);
                             }
-                            if (ODataProvider.StringHelper.GD(Connection.GetConnectionProperty("_DetectedODataVersion")))
+                            if (ODataProvider.StringHelper.IsNullOrEmpty(Connection.GetConnectionProperty("_DetectedODataVersion")))
                             {
                                 Connection.SetConnectionProperty("_DetectedODataVersion", "" + node.Rank);
                             }

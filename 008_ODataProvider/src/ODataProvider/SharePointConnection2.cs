@@ -81,7 +81,7 @@ namespace ODataProvider
 		{
 			string catalog;
 			string catalogProperty = this.GetDbOptionString(EvdeFen.Sql.DbOptions.CatalogProperty);
-			if (StringHelper.GD(catalogProperty))
+			if (StringHelper.IsNullOrEmpty(catalogProperty))
 			{
 				catalog = GetConnectionProperty("catalog");
 			}
@@ -94,7 +94,7 @@ namespace ODataProvider
 			if (!isOpen && catalog == null)
 			{
 				string defaultCatalog = this.GetDbOptionString(EvdeFen.Sql.DbOptions.DefaultCatalog);
-				if (!StringHelper.GD(defaultCatalog))
+				if (!StringHelper.IsNullOrEmpty(defaultCatalog))
 				{
 					catalog = defaultCatalog;
 				}
@@ -103,7 +103,7 @@ namespace ODataProvider
 					catalog = "EvdeFen";
 				}
 			}
-			if (StringHelper.GD(catalog))
+			if (StringHelper.IsNullOrEmpty(catalog))
 			{
 				catalog = "";
 			}
@@ -120,7 +120,7 @@ namespace ODataProvider
 			if (schema == null || schema.Length <= 0)
 			{
 				string schemaProperty = ConfigAccess.v.GetConfigAsString(EvdeFen.Sql.DbOptions.SchemaProperty);
-				if (StringHelper.GD(schemaProperty))
+				if (StringHelper.IsNullOrEmpty(schemaProperty))
 				{
 					schema = GetConnectionProperty("schema");
 				}
@@ -181,7 +181,7 @@ namespace ODataProvider
 				maskSensitive = this.GetBoolProperty("MaskSensitiveConnectionProperties", true);
 
 				message.vQ("Failed to open SharePoint connection. Version: [19.0.7285.0].");
-				if (!StringHelper.GD(edition))
+				if (!StringHelper.IsNullOrEmpty(edition))
 				{
 					message.vQ(" Edition: [" + edition + "].");
 				}
@@ -203,7 +203,7 @@ namespace ODataProvider
 
 			message.vQ(LogMessages.Format("Opened {0} connection. Version: {1}.", "SharePoint", "19.0.7285.0"));
 
-			if (!StringHelper.GD(edition)) message.vQ(" ").vQ(LogMessages.Format("Edition: [{0}].", edition));
+			if (!StringHelper.IsNullOrEmpty(edition)) message.vQ(" ").vQ(LogMessages.Format("Edition: [{0}].", edition));
 
 			WriteLog(message.ToString(), 1);
 			WriteLog(LogMessages.Format("Connection String: {0}", (hideConnectionString ? "***connection string masked***" : this.BuildConnectionString(false, maskSensitive))), 1);
@@ -284,7 +284,7 @@ namespace ODataProvider
 		public EvdeFen.Sql.SchemaInfo[] ListSchemas(string catalog)
 		{
 			string catalogName = catalog;
-			if (StringHelper.GD(catalogName) && !StringHelper.GD(GetCatalogName()))
+			if (StringHelper.IsNullOrEmpty(catalogName) && !StringHelper.IsNullOrEmpty(GetCatalogName()))
 			{
 				catalogName = GetCatalogName();
 			}
@@ -502,7 +502,7 @@ namespace ODataProvider
 				EvdeFen.Sql.ColumnInfo column = columns.e(index);
 				bool isKey = column.GetIsKey();
 				string reference = column.GetReference();
-				bool hasReference = !StringHelper.GD(reference);
+				bool hasReference = !StringHelper.IsNullOrEmpty(reference);
 
 				// A reference must contain a '.', so it names both a table and a column. "Orders"
 				// alone throws.
@@ -533,13 +533,13 @@ namespace ODataProvider
 			}
 
 			string providerName = GetCacheDriver().W();
-			if (StringHelper.GD(providerName))
+			if (StringHelper.IsNullOrEmpty(providerName))
 			{
 				throw ErrorFactory2.Create("CacheException", "No driver for the cache database was configured. Set this with the CacheDriver property.");
 			}
 
 			string cacheConnection = GetCacheDriver().m();
-			if (StringHelper.GD(cacheConnection))
+			if (StringHelper.IsNullOrEmpty(cacheConnection))
 			{
 				throw ErrorFactory2.Create("CacheException", "The connection string to the cache was not configured. Set this with the CacheConnection property.");
 			}
@@ -858,7 +858,7 @@ namespace ODataProvider
 		{
 			IDataAccess access = GetDataAccess();
 			// User-defined views wrap the access only when configured.
-			if (StringHelper.GD(settings.UserDefinedViews))
+			if (StringHelper.IsNullOrEmpty(settings.UserDefinedViews))
 			{
 				return access;
 			}
@@ -1044,7 +1044,7 @@ namespace ODataProvider
 		public string GetLocation()
 		{
 			string location = GetConnectionProperty("Location");
-			if (StringHelper.GD(location))
+			if (StringHelper.IsNullOrEmpty(location))
 			{
 				return "";
 			}
@@ -1666,13 +1666,13 @@ namespace ODataProvider
 		protected internal string GetCacheCatalog()
 		{
 			string cacheCatalog = GetConnectionProperty("cachecatalog");
-			return StringHelper.GD(cacheCatalog) ? null : cacheCatalog;
+			return StringHelper.IsNullOrEmpty(cacheCatalog) ? null : cacheCatalog;
 		}
 
 		protected internal string GetCacheSchema()
 		{
 			string cacheSchema = GetConnectionProperty("cacheschema");
-			return StringHelper.GD(cacheSchema) ? null : cacheSchema;
+			return StringHelper.IsNullOrEmpty(cacheSchema) ? null : cacheSchema;
 		}
 
 		internal void ResetState()
@@ -1728,7 +1728,7 @@ namespace ODataProvider
 			bool isDefaultLocation = false;
 			string defaultLocation = ConnectionProperties.GetConnectionProperty("DefaultLocation");
 			defaultLocation = StringHelper.EG(defaultLocation);
-			if (!StringHelper.GD(location) && location.Equals(defaultLocation))
+			if (!StringHelper.IsNullOrEmpty(location) && location.Equals(defaultLocation))
 			{
 				isDefaultLocation = true;
 			}
@@ -1753,7 +1753,7 @@ namespace ODataProvider
 			// subfolder is what must exist. A user-given location is never created, only reported.
 			bool usesSchemaFolder = this.GetDbOptionBool(EvdeFen.Sql.DbOptions.AllowMultipleSchemas) && schemaLocation != location;
 
-			if (!StringHelper.GD(location))
+			if (!StringHelper.IsNullOrEmpty(location))
 			{
 				string folder = StringHelper.Gb(usesSchemaFolder ? schemaLocation : location);
 				if (!StringHelper.j(folder))
@@ -1829,11 +1829,11 @@ namespace ODataProvider
 				string schemaProperty = this.GetDbOptionString(EvdeFen.Sql.DbOptions.SchemaProperty);
 				// A value stored under the option-defined catalog or schema property name is also
 				// copied to "catalog" or "schema". Later lookups by those fixed names then see it.
-				if (!StringHelper.GD(catalogProperty) && StringHelper.EqualsIgnoreCase(key, catalogProperty))
+				if (!StringHelper.IsNullOrEmpty(catalogProperty) && StringHelper.EqualsIgnoreCase(key, catalogProperty))
 				{
 					connectionProperties.O("catalog", value);
 				}
-				else if (!StringHelper.GD(schemaProperty) && StringHelper.EqualsIgnoreCase(key, schemaProperty))
+				else if (!StringHelper.IsNullOrEmpty(schemaProperty) && StringHelper.EqualsIgnoreCase(key, schemaProperty))
 				{
 					connectionProperties.O("schema", value);
 				}
@@ -1897,7 +1897,7 @@ namespace ODataProvider
 
 				string logFile = GetLogFileSetting();
 				int verbosity = this.GetVerbosity();
-				if (StringHelper.GD(logFile) && logSink != null)
+				if (StringHelper.IsNullOrEmpty(logFile) && logSink != null)
 				{
 					logFile = "SINKEVENT://" + this.GetInstanceName();
 				}
@@ -1924,7 +1924,7 @@ namespace ODataProvider
 					}
 
 					string logPrefix = GetConnectionProperty("LogPrefix");
-					if (!StringHelper.GD(logPrefix))
+					if (!StringHelper.IsNullOrEmpty(logPrefix))
 					{
 						fileLogger.Y(logPrefix);
 					}
@@ -1948,7 +1948,7 @@ namespace ODataProvider
 		private string GetWorkingDirectory()
 		{
 			string location = this.GetLocation();
-			return StringHelper.GD(location) ? System.IO.Directory.GetCurrentDirectory() : location;
+			return StringHelper.IsNullOrEmpty(location) ? System.IO.Directory.GetCurrentDirectory() : location;
 		}
 
 		private CultureInfo GetCurrentCulture()
@@ -1960,7 +1960,7 @@ namespace ODataProvider
 		private CultureInfo GetConfiguredCulture()
 		{
 			string cultureName = GetConnectionProperty("culture");
-			if (StringHelper.GD(cultureName))
+			if (StringHelper.IsNullOrEmpty(cultureName))
 			{
 				cultureName = this.GetDbOptionString(EvdeFen.Sql.DbOptions.CultureName);
 			}
@@ -2324,7 +2324,7 @@ namespace ODataProvider
 		{
 			string configured = GetConnectionProperty("ProviderCapabilities");
 
-			if (StringHelper.GD(configured)) return;
+			if (StringHelper.IsNullOrEmpty(configured)) return;
 
             Array capabilityValues = Enum.GetValues(typeof(ProviderCapability));
             bool[] enabled = new bool[capabilityValues.Length];
@@ -2360,7 +2360,7 @@ namespace ODataProvider
 		{
 			bool isKey = false;
 			string cacheKeyProperties = this.GetDbOptionString(EvdeFen.Sql.DbOptions.CacheKeyProperties);
-			if (!StringHelper.GD(cacheKeyProperties))
+			if (!StringHelper.IsNullOrEmpty(cacheKeyProperties))
 			{
 				// This is a substring test on the lowercased name against the configured list. A
 				// name contained in a longer listed name also counts.
@@ -2552,7 +2552,7 @@ namespace ODataProvider
 
 				if (table.GetTableValueFunction() == null)
 				{
-					if (!StringHelper.GD(table.GetName()))
+					if (!StringHelper.IsNullOrEmpty(table.GetName()))
 					{
 						string key = table.GetValidName().ToLower();
 						// Each table is queried at most once per statement. The first entry under
@@ -2888,7 +2888,7 @@ namespace ODataProvider
 						EvdeFen.Sql.ColumnInfo extensionColumn = extensionColumns.e(index);
 						// An extension column applies when it names no table, or when its column
 						// name equals the requested table.
-						if (StringHelper.GD(extensionColumn.GetTableName()) || (!StringHelper.GD(table) && StringHelper.EqualsIgnoreCase(table, extensionColumn.GetColumnName())))
+						if (StringHelper.IsNullOrEmpty(extensionColumn.GetTableName()) || (!StringHelper.IsNullOrEmpty(table) && StringHelper.EqualsIgnoreCase(table, extensionColumn.GetColumnName())))
 						{
 							columns.Y(ColumnInfo.CreateFrom(extensionColumn, ordinal++, lastColumn.GetCatalogName(), lastColumn.GetSchemaName(), lastColumn.GetTableName(), lastColumn.GetTableAlias(), extensionColumn.GetColumnName(), extensionColumn.GetColumnAlias(), extensionColumn.GetDataType(), extensionColumn.GetBinaryDataType(), extensionColumn.GetColumnSize(), extensionColumn.GetPrecision(), extensionColumn.GetScale(), extensionColumn.GetIsDbGenerated(), extensionColumn.GetIsOwnedByDB(), extensionColumn.GetIsHidden(), extensionColumn.GetIsNullable(), extensionColumn.GetIsReadonly(), extensionColumn.GetIsKey(), extensionColumn.GetIsAutoIncrement(), extensionColumn.GetDescription(), extensionColumn.GetReference()));
 						}
@@ -3237,22 +3237,22 @@ namespace ODataProvider
 			// scope.
 			if (!multipleCatalogs || catalog != null)
 			{}
-			else if (!StringHelper.GD(GetConnectionProperty(this.GetDbOptionString(EvdeFen.Sql.DbOptions.CatalogProperty))))
+			else if (!StringHelper.IsNullOrEmpty(GetConnectionProperty(this.GetDbOptionString(EvdeFen.Sql.DbOptions.CatalogProperty))))
 			{
 				catalog = GetConnectionProperty(this.GetDbOptionString(EvdeFen.Sql.DbOptions.CatalogProperty));
 			}
-			else if (!StringHelper.GD(GetConnectionProperty("catalog")))
+			else if (!StringHelper.IsNullOrEmpty(GetConnectionProperty("catalog")))
 			{
 				catalog = GetConnectionProperty("catalog");
 			}
 
 			if (!multipleSchemas || schema != null)
 			{}
-			else if (!StringHelper.GD(GetConnectionProperty(this.GetDbOptionString(EvdeFen.Sql.DbOptions.SchemaProperty))))
+			else if (!StringHelper.IsNullOrEmpty(GetConnectionProperty(this.GetDbOptionString(EvdeFen.Sql.DbOptions.SchemaProperty))))
 			{
 				schema = GetConnectionProperty(this.GetDbOptionString(EvdeFen.Sql.DbOptions.SchemaProperty));
 			}
-			else if (!StringHelper.GD(GetConnectionProperty("schema")))
+			else if (!StringHelper.IsNullOrEmpty(GetConnectionProperty("schema")))
 			{
 				schema = GetConnectionProperty("schema");
 			}
@@ -3357,7 +3357,7 @@ namespace ODataProvider
 			if (metadataAccess == null)
 			{
 				IDataAccess access = GetDataAccess();
-				if (!StringHelper.EqualsIgnoreCase(ConnectionProperties.GetConnectionProperty("RealDB"), "TRUE") && !StringHelper.GD(settings.UserDefinedViews))
+				if (!StringHelper.EqualsIgnoreCase(ConnectionProperties.GetConnectionProperty("RealDB"), "TRUE") && !StringHelper.IsNullOrEmpty(settings.UserDefinedViews))
 				{
 					access = new ViewAwareDataAccess(this, access);
 					((ViewAwareDataAccess)access).AddSource(new DefinedView(this, settings.UserDefinedViews));
@@ -3411,7 +3411,7 @@ namespace ODataProvider
 			for (int index = 0; index < allColumns.Length; index++)
 			{
 				EvdeFen.Sql.ColumnInfo column = allColumns[index];
-				if (!StringHelper.GD(column.GetReference()))
+				if (!StringHelper.IsNullOrEmpty(column.GetReference()))
 				{
 					foreignKeys.m(ParseReferenceForeignKeys(column));
 				}
@@ -3424,7 +3424,7 @@ namespace ODataProvider
 			string reference = column.GetReference();
 
 			ForeignKeyList foreignKeys = new ForeignKeyList();
-			if (!StringHelper.GD(reference))
+			if (!StringHelper.IsNullOrEmpty(reference))
 			{
 				// Wrapping in parentheses lets "A.Id, B.Id" parse as one expression list. A single
 				// reference parses as one expression and is wrapped below.
@@ -3502,7 +3502,7 @@ namespace ODataProvider
 					}
 
 					string primaryKeyName = ColumnInfoFactory.m(pkCatalog, pkSchema, pkTable, pkColumn);
-					if (StringHelper.GD(foreignKeyName))
+					if (StringHelper.IsNullOrEmpty(foreignKeyName))
 					{
 						// Without an explicit "name = table.column" form, the foreign key name is
 						// generated from the column and the target.
@@ -4307,7 +4307,7 @@ namespace ODataProvider
 				SharePointConnection2.ConnectionSettings currentSettings = owner.settings;
 				TableInfoList configured = new TableInfoList();
 				string filter = isTables ? currentSettings.TablesFilter : currentSettings.ViewsFilter;
-				if (!StringHelper.GD(filter))
+				if (!StringHelper.IsNullOrEmpty(filter))
 				{
 					bool multipleCatalogs = owner.GetDbOptionBoolOr(EvdeFen.Sql.DbOptions.SupportsMultipleCatalogs, false);
 					bool multipleSchemas = owner.GetDbOptionBoolOr(EvdeFen.Sql.DbOptions.SupportsMultipleSchemas, false);
@@ -4541,7 +4541,7 @@ namespace ODataProvider
 			private int? ReadInt(SharePointConnection2 connection, string name)
 			{
 				string value = connection.GetConnectionProperty(name);
-				if (!StringHelper.GD(value))
+				if (!StringHelper.IsNullOrEmpty(value))
 				{
 					try
 					{
@@ -4559,7 +4559,7 @@ namespace ODataProvider
 			private bool? ReadBool(SharePointConnection2 connection, string name)
 			{
 				String value = connection.GetConnectionProperty(name);
-				if (!StringHelper.GD(value))
+				if (!StringHelper.IsNullOrEmpty(value))
 				{
 					try
 					{
@@ -4575,7 +4575,7 @@ namespace ODataProvider
 			private bool? ReadEnvironmentBool(string name)
 			{
 				String value = Environment.GetEnvironmentVariable(name);
-				if (!StringHelper.GD(value))
+				if (!StringHelper.IsNullOrEmpty(value))
 				{
 					try
 					{

@@ -20,7 +20,7 @@ namespace ODataProvider
       int certType;
       string certStore, certPassword, certSubject;
       int configCount, index;
-      bool skip = ODataProvider.StringHelper.GD(ssoDomain);
+      bool skip = ODataProvider.StringHelper.IsNullOrEmpty(ssoDomain);
       if (!skip)
       {
         client.JP("SSODomain=" + ssoDomain);
@@ -34,14 +34,14 @@ namespace ODataProvider
       {
       }
       recordFile = args.GetVariable("recordtofile");
-      skip = ODataProvider.StringHelper.GD(recordFile);
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(recordFile);
       if (!skip)
       {
         client.JP("RecordToFile=\"" + recordFile + "\"");
       }
       client.JP("UserAgent=EvdeFen Data Provider Engine - www.evdefen.com - Accepts: gzip");
       client.JP("SSLIncludeCertChain=True");
-      authScheme = !ODataProvider.StringHelper.GD(args.GetVariable("authscheme")) ? args.GetVariable("authscheme").ToLower() : "none";
+      authScheme = !ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("authscheme")) ? args.GetVariable("authscheme").ToLower() : "none";
       skip = !authScheme.Equals("basic");
       if (!skip)
       {
@@ -98,24 +98,24 @@ namespace ODataProvider
           }
         }
       }
-      skip = ODataProvider.StringHelper.GD(args.GetVariable("accesstoken"));
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("accesstoken"));
       if (!skip)
       {
         client.JP("Authorization=" + args.GetVariable("accesstoken"));
       }
-      skip = ODataProvider.StringHelper.GD(args.GetVariable("kerberostoken"));
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("kerberostoken"));
       if (!skip)
       {
         client.JP("KerberosToken=" + args.GetVariable("kerberostoken"));
       }
       kerberosSpn = args.GetVariable("kerberosspn");
-      skip = ODataProvider.StringHelper.GD(kerberosSpn);
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(kerberosSpn);
       if (!skip)
       {
         client.JP("KerberosSPN=\"" + kerberosSpn + "\"");
       }
       edition = args.GetVariable("edition");
-      skip = ODataProvider.StringHelper.GD(edition) || (!edition.Equals("sharepointonline") && !edition.Equals("online"));
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(edition) || (!edition.Equals("sharepointonline") && !edition.Equals("online"));
       if (!skip)
       {
         useSso = ODataProvider.StringHelper.ToBool(args.GetVariable("usesso"), false);
@@ -128,7 +128,7 @@ namespace ODataProvider
         client.r(7);
       }
       cookies = args.GetVariable("cookies");
-      skip = ODataProvider.StringHelper.GD(cookies);
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(cookies);
       if (!skip)
       {
         skip = !cookies.Equals("*");
@@ -139,7 +139,7 @@ namespace ODataProvider
         client.JP("SPOnlineSecurityCookies=" + cookies);
       }
       firewallServer = args.GetVariable("firewall_server");
-      skip = ODataProvider.StringHelper.GD(firewallServer);
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(firewallServer);
       if (!skip)
       {
         client.s();
@@ -171,7 +171,7 @@ namespace ODataProvider
         }
       }
       proxyServer = args.GetVariable("proxy_server");
-      skip = ODataProvider.StringHelper.GD(proxyServer);
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(proxyServer);
       if (!skip)
       {
         client.X();
@@ -180,13 +180,13 @@ namespace ODataProvider
         client.Z(args.GetVariable("proxy_user"));
         client.u(args.GetVariable("proxy_password"));
         client.a(ODataProvider.SharePointConnectionBuilder.GetProxySslType(args));
-        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_exceptions"));
+        skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("proxy_exceptions"));
         if (!skip)
         {
           client.JP("ProxyExceptionsList=" + args.GetVariable("proxy_exceptions"));
         }
         proxyAuthScheme = "";
-        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_authscheme"));
+        skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("proxy_authscheme"));
         if (!skip)
         {
           proxyAuthScheme = args.GetVariable("proxy_authscheme").ToLower();
@@ -239,20 +239,20 @@ namespace ODataProvider
       }
       else
       {
-        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_auto"));
+        skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("proxy_auto"));
         if (!skip)
         {
           proxyAuto = ODataProvider.StringHelper.ToBool(args.GetVariable("proxy_auto"), false);
           client.m(proxyAuto);
         }
       }
-      skip = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCert"));
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("SSLClientCert"));
       if (!skip)
       {
         certType = ODataProvider.StringHelper.WY(args.GetVariable("SSLClientCertType"));
         certStore = args.GetVariable("SSLClientCert");
-        certPassword = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCertPassword")) ? "" : args.GetVariable("SSLClientCertPassword");
-        certSubject = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCertSubject")) ? "*" : args.GetVariable("SSLClientCertSubject");
+        certPassword = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("SSLClientCertPassword")) ? "" : args.GetVariable("SSLClientCertPassword");
+        certSubject = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("SSLClientCertSubject")) ? "*" : args.GetVariable("SSLClientCertSubject");
         skip = !(certType == -1);
         if (!skip)
         {
@@ -285,7 +285,7 @@ namespace ODataProvider
       int certType;
       string certStore, certPassword, certSubject;
       int configCount, index;
-      bool skip = ODataProvider.StringHelper.GD(ssoDomain);
+      bool skip = ODataProvider.StringHelper.IsNullOrEmpty(ssoDomain);
       if (!skip)
       {
         client.pv("SSODomain=" + ssoDomain);
@@ -299,14 +299,14 @@ namespace ODataProvider
       {
       }
       recordFile = args.GetVariable("recordtofile");
-      skip = ODataProvider.StringHelper.GD(recordFile);
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(recordFile);
       if (!skip)
       {
         client.pv("RecordToFile=\"" + recordFile + "\"");
       }
       client.pv("UserAgent=EvdeFen Data Provider Engine - www.evdefen.com - Accepts: gzip");
       client.pv("SSLIncludeCertChain=True");
-      authScheme = !ODataProvider.StringHelper.GD(args.GetVariable("authscheme")) ? args.GetVariable("authscheme").ToLower() : "none";
+      authScheme = !ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("authscheme")) ? args.GetVariable("authscheme").ToLower() : "none";
       skip = !authScheme.Equals("basic");
       if (!skip)
       {
@@ -363,24 +363,24 @@ namespace ODataProvider
           }
         }
       }
-      skip = ODataProvider.StringHelper.GD(args.GetVariable("accesstoken"));
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("accesstoken"));
       if (!skip)
       {
         client.pv("Authorization=" + args.GetVariable("accesstoken"));
       }
-      skip = ODataProvider.StringHelper.GD(args.GetVariable("kerberostoken"));
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("kerberostoken"));
       if (!skip)
       {
         client.pv("KerberosToken=" + args.GetVariable("kerberostoken"));
       }
       kerberosSpn = args.GetVariable("kerberosspn");
-      skip = ODataProvider.StringHelper.GD(kerberosSpn);
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(kerberosSpn);
       if (!skip)
       {
         client.pv("KerberosSPN=\"" + kerberosSpn + "\"");
       }
       edition = args.GetVariable("edition");
-      skip = ODataProvider.StringHelper.GD(edition) || (!edition.Equals("sharepointonline") && !edition.Equals("online"));
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(edition) || (!edition.Equals("sharepointonline") && !edition.Equals("online"));
       if (!skip)
       {
         useSso = ODataProvider.StringHelper.ToBool(args.GetVariable("usesso"), false);
@@ -393,7 +393,7 @@ namespace ODataProvider
         client.O(7);
       }
       cookies = args.GetVariable("cookies");
-      skip = ODataProvider.StringHelper.GD(cookies);
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(cookies);
       if (!skip)
       {
         skip = !cookies.Equals("*");
@@ -404,7 +404,7 @@ namespace ODataProvider
         client.pv("SPOnlineSecurityCookies=" + cookies);
       }
       firewallServer = args.GetVariable("firewall_server");
-      skip = ODataProvider.StringHelper.GD(firewallServer);
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(firewallServer);
       if (!skip)
       {
         client.s();
@@ -436,7 +436,7 @@ namespace ODataProvider
         }
       }
       proxyServer = args.GetVariable("proxy_server");
-      skip = ODataProvider.StringHelper.GD(proxyServer);
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(proxyServer);
       if (!skip)
       {
         client.c();
@@ -445,13 +445,13 @@ namespace ODataProvider
         client.pY(args.GetVariable("proxy_user"));
         client.pS(args.GetVariable("proxy_password"));
         client.pB(ODataProvider.SharePointConnectionBuilder.GetProxySslType(args));
-        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_exceptions"));
+        skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("proxy_exceptions"));
         if (!skip)
         {
           client.pv("ProxyExceptionsList=" + args.GetVariable("proxy_exceptions"));
         }
         proxyAuthScheme = "";
-        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_authscheme"));
+        skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("proxy_authscheme"));
         if (!skip)
         {
           proxyAuthScheme = args.GetVariable("proxy_authscheme").ToLower();
@@ -504,20 +504,20 @@ namespace ODataProvider
       }
       else
       {
-        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_auto"));
+        skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("proxy_auto"));
         if (!skip)
         {
           proxyAuto = ODataProvider.StringHelper.ToBool(args.GetVariable("proxy_auto"), false);
           client.pp(proxyAuto);
         }
       }
-      skip = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCert"));
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("SSLClientCert"));
       if (!skip)
       {
         certType = ODataProvider.StringHelper.WY(args.GetVariable("SSLClientCertType"));
         certStore = args.GetVariable("SSLClientCert");
-        certPassword = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCertPassword")) ? "" : args.GetVariable("SSLClientCertPassword");
-        certSubject = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCertSubject")) ? "*" : args.GetVariable("SSLClientCertSubject");
+        certPassword = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("SSLClientCertPassword")) ? "" : args.GetVariable("SSLClientCertPassword");
+        certSubject = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("SSLClientCertSubject")) ? "*" : args.GetVariable("SSLClientCertSubject");
         skip = !(certType == -1);
         if (!skip)
         {
@@ -550,7 +550,7 @@ namespace ODataProvider
       int certType;
       string certStore, certPassword, certSubject;
       int configCount, index;
-      bool skip = ODataProvider.StringHelper.GD(ssoDomain);
+      bool skip = ODataProvider.StringHelper.IsNullOrEmpty(ssoDomain);
       if (!skip)
       {
         client.Pe("SSODomain=" + ssoDomain);
@@ -564,14 +564,14 @@ namespace ODataProvider
       {
       }
       recordFile = args.GetVariable("recordtofile");
-      skip = ODataProvider.StringHelper.GD(recordFile);
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(recordFile);
       if (!skip)
       {
         client.Pe("RecordToFile=\"" + recordFile + "\"");
       }
       client.Pe("UserAgent=EvdeFen Data Provider Engine - www.evdefen.com - Accepts: gzip");
       client.Pe("SSLIncludeCertChain=True");
-      authScheme = !ODataProvider.StringHelper.GD(args.GetVariable("authscheme")) ? args.GetVariable("authscheme").ToLower() : "none";
+      authScheme = !ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("authscheme")) ? args.GetVariable("authscheme").ToLower() : "none";
       skip = !authScheme.Equals("basic");
       if (!skip)
       {
@@ -628,24 +628,24 @@ namespace ODataProvider
           }
         }
       }
-      skip = ODataProvider.StringHelper.GD(args.GetVariable("accesstoken"));
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("accesstoken"));
       if (!skip)
       {
         client.Pe("Authorization=" + args.GetVariable("accesstoken"));
       }
-      skip = ODataProvider.StringHelper.GD(args.GetVariable("kerberostoken"));
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("kerberostoken"));
       if (!skip)
       {
         client.Pe("KerberosToken=" + args.GetVariable("kerberostoken"));
       }
       kerberosSpn = args.GetVariable("kerberosspn");
-      skip = ODataProvider.StringHelper.GD(kerberosSpn);
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(kerberosSpn);
       if (!skip)
       {
         client.Pe("KerberosSPN=\"" + kerberosSpn + "\"");
       }
       edition = args.GetVariable("edition");
-      skip = ODataProvider.StringHelper.GD(edition) || (!edition.Equals("sharepointonline") && !edition.Equals("online"));
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(edition) || (!edition.Equals("sharepointonline") && !edition.Equals("online"));
       if (!skip)
       {
         useSso = ODataProvider.StringHelper.ToBool(args.GetVariable("usesso"), false);
@@ -658,7 +658,7 @@ namespace ODataProvider
         client.P(7);
       }
       cookies = args.GetVariable("cookies");
-      skip = ODataProvider.StringHelper.GD(cookies);
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(cookies);
       if (!skip)
       {
         skip = !cookies.Equals("*");
@@ -669,7 +669,7 @@ namespace ODataProvider
         client.Pe("SPOnlineSecurityCookies=" + cookies);
       }
       firewallServer = args.GetVariable("firewall_server");
-      skip = ODataProvider.StringHelper.GD(firewallServer);
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(firewallServer);
       if (!skip)
       {
         client.Y();
@@ -701,7 +701,7 @@ namespace ODataProvider
         }
       }
       proxyServer = args.GetVariable("proxy_server");
-      skip = ODataProvider.StringHelper.GD(proxyServer);
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(proxyServer);
       if (!skip)
       {
         client.h();
@@ -710,13 +710,13 @@ namespace ODataProvider
         client.Ps(args.GetVariable("proxy_user"));
         client.PF(args.GetVariable("proxy_password"));
         client.PO(ODataProvider.SharePointConnectionBuilder.GetProxySslType(args));
-        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_exceptions"));
+        skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("proxy_exceptions"));
         if (!skip)
         {
           client.Pe("ProxyExceptionsList=" + args.GetVariable("proxy_exceptions"));
         }
         proxyAuthScheme = "";
-        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_authscheme"));
+        skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("proxy_authscheme"));
         if (!skip)
         {
           proxyAuthScheme = args.GetVariable("proxy_authscheme").ToLower();
@@ -769,20 +769,20 @@ namespace ODataProvider
       }
       else
       {
-        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_auto"));
+        skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("proxy_auto"));
         if (!skip)
         {
           proxyAuto = ODataProvider.StringHelper.ToBool(args.GetVariable("proxy_auto"), false);
           client.Pm(proxyAuto);
         }
       }
-      skip = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCert"));
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("SSLClientCert"));
       if (!skip)
       {
         certType = ODataProvider.StringHelper.WY(args.GetVariable("SSLClientCertType"));
         certStore = args.GetVariable("SSLClientCert");
-        certPassword = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCertPassword")) ? "" : args.GetVariable("SSLClientCertPassword");
-        certSubject = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCertSubject")) ? "*" : args.GetVariable("SSLClientCertSubject");
+        certPassword = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("SSLClientCertPassword")) ? "" : args.GetVariable("SSLClientCertPassword");
+        certSubject = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("SSLClientCertSubject")) ? "*" : args.GetVariable("SSLClientCertSubject");
         skip = !(certType == -1);
         if (!skip)
         {
@@ -816,7 +816,7 @@ namespace ODataProvider
       int certType;
       string certStore, certPassword, certSubject, useManagedApi;
       int configCount, index;
-      bool skip = ODataProvider.StringHelper.GD(ssoDomain);
+      bool skip = ODataProvider.StringHelper.IsNullOrEmpty(ssoDomain);
       if (!skip)
       {
         client.Gc("SSODomain=" + ssoDomain);
@@ -830,13 +830,13 @@ namespace ODataProvider
       {
       }
       recordFile = args.GetVariable("recordtofile");
-      skip = ODataProvider.StringHelper.GD(recordFile);
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(recordFile);
       if (!skip)
       {
         client.Gc("RecordToFile=\"" + recordFile + "\"");
       }
       client.Gc("UserAgent=EvdeFen Data Provider Engine - www.evdefen.com - Accepts: gzip");
-      authScheme = !ODataProvider.StringHelper.GD(args.GetVariable("authscheme")) ? args.GetVariable("authscheme").ToLower() : "none";
+      authScheme = !ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("authscheme")) ? args.GetVariable("authscheme").ToLower() : "none";
       skip = !authScheme.Equals("basic");
       if (!skip)
       {
@@ -893,24 +893,24 @@ namespace ODataProvider
           }
         }
       }
-      skip = ODataProvider.StringHelper.GD(args.GetVariable("accesstoken"));
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("accesstoken"));
       if (!skip)
       {
         client.Gc("Authorization=" + args.GetVariable("accesstoken"));
       }
-      skip = ODataProvider.StringHelper.GD(args.GetVariable("kerberostoken"));
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("kerberostoken"));
       if (!skip)
       {
         client.Gc("KerberosToken=" + args.GetVariable("kerberostoken"));
       }
       kerberosSpn = args.GetVariable("kerberosspn");
-      skip = ODataProvider.StringHelper.GD(kerberosSpn);
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(kerberosSpn);
       if (!skip)
       {
         client.Gc("KerberosSPN=\"" + kerberosSpn + "\"");
       }
       edition = args.GetVariable("edition");
-      skip = ODataProvider.StringHelper.GD(edition) || (!edition.Equals("sharepointonline") && !edition.Equals("online"));
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(edition) || (!edition.Equals("sharepointonline") && !edition.Equals("online"));
       if (!skip)
       {
         useSso = ODataProvider.StringHelper.ToBool(args.GetVariable("usesso"), false);
@@ -923,7 +923,7 @@ namespace ODataProvider
         client.G(7);
       }
       cookies = args.GetVariable("cookies");
-      skip = ODataProvider.StringHelper.GD(cookies);
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(cookies);
       if (!skip)
       {
         skip = !cookies.Equals("*");
@@ -934,7 +934,7 @@ namespace ODataProvider
         client.Gc("SPOnlineSecurityCookies=" + cookies);
       }
       firewallServer = args.GetVariable("firewall_server");
-      skip = ODataProvider.StringHelper.GD(firewallServer);
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(firewallServer);
       if (!skip)
       {
         client.q();
@@ -966,7 +966,7 @@ namespace ODataProvider
         }
       }
       proxyServer = args.GetVariable("proxy_server");
-      skip = ODataProvider.StringHelper.GD(proxyServer);
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(proxyServer);
       if (!skip)
       {
         client.h();
@@ -975,13 +975,13 @@ namespace ODataProvider
         client.Gw(args.GetVariable("proxy_user"));
         client.GR(args.GetVariable("proxy_password"));
         client.Gl(ODataProvider.SharePointConnectionBuilder.GetProxySslType(args));
-        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_exceptions"));
+        skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("proxy_exceptions"));
         if (!skip)
         {
           client.Gc("ProxyExceptionsList=" + args.GetVariable("proxy_exceptions"));
         }
         proxyAuthScheme = "";
-        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_authscheme"));
+        skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("proxy_authscheme"));
         if (!skip)
         {
           proxyAuthScheme = args.GetVariable("proxy_authscheme").ToLower();
@@ -1034,20 +1034,20 @@ namespace ODataProvider
       }
       else
       {
-        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_auto"));
+        skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("proxy_auto"));
         if (!skip)
         {
           proxyAuto = ODataProvider.StringHelper.ToBool(args.GetVariable("proxy_auto"), false);
           client.Ga(proxyAuto);
         }
       }
-      skip = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCert"));
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("SSLClientCert"));
       if (!skip)
       {
         certType = ODataProvider.StringHelper.WY(args.GetVariable("SSLClientCertType"));
         certStore = args.GetVariable("SSLClientCert");
-        certPassword = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCertPassword")) ? "" : args.GetVariable("SSLClientCertPassword");
-        certSubject = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCertSubject")) ? "*" : args.GetVariable("SSLClientCertSubject");
+        certPassword = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("SSLClientCertPassword")) ? "" : args.GetVariable("SSLClientCertPassword");
+        certSubject = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("SSLClientCertSubject")) ? "*" : args.GetVariable("SSLClientCertSubject");
         skip = !(certType == -1);
         if (!skip)
         {
@@ -1058,7 +1058,7 @@ namespace ODataProvider
       client.Gc("SynchronizeEvents=false");
       client.Gc("SSLIncludeCertChain=True");
       useManagedApi = args.GetVariable("UseManagedSecurityAPI");
-      skip = ODataProvider.StringHelper.GD(useManagedApi);
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(useManagedApi);
       if (!skip)
       {
         client.Gc("UseManagedSecurityAPI=" + ODataProvider.StringHelper.ToBool(useManagedApi, false));
@@ -1087,7 +1087,7 @@ namespace ODataProvider
       bool proxyAuto;
       int certType;
       string certStore, certPassword, certSubject;
-      bool skip = ODataProvider.StringHelper.GD(ssoDomain);
+      bool skip = ODataProvider.StringHelper.IsNullOrEmpty(ssoDomain);
       if (!skip)
       {
         client.By("SSODomain=" + ssoDomain);
@@ -1101,14 +1101,14 @@ namespace ODataProvider
       {
       }
       recordFile = args.GetVariable("recordtofile");
-      skip = ODataProvider.StringHelper.GD(recordFile);
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(recordFile);
       if (!skip)
       {
         client.By("RecordToFile=\"" + recordFile + "\"");
       }
       client.By("UserAgent=EvdeFen Data Provider Engine - www.evdefen.com - Accepts: gzip");
       client.By("SSLIncludeCertChain=True");
-      authScheme = !ODataProvider.StringHelper.GD(args.GetVariable("authscheme")) ? args.GetVariable("authscheme").ToLower() : "none";
+      authScheme = !ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("authscheme")) ? args.GetVariable("authscheme").ToLower() : "none";
       skip = !authScheme.Equals("basic");
       if (!skip)
       {
@@ -1165,24 +1165,24 @@ namespace ODataProvider
           }
         }
       }
-      skip = ODataProvider.StringHelper.GD(args.GetVariable("accesstoken"));
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("accesstoken"));
       if (!skip)
       {
         client.By("Authorization=" + args.GetVariable("accesstoken"));
       }
-      skip = ODataProvider.StringHelper.GD(args.GetVariable("kerberostoken"));
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("kerberostoken"));
       if (!skip)
       {
         client.By("KerberosToken=" + args.GetVariable("kerberostoken"));
       }
       kerberosSpn = args.GetVariable("kerberosspn");
-      skip = ODataProvider.StringHelper.GD(kerberosSpn);
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(kerberosSpn);
       if (!skip)
       {
         client.By("KerberosSPN=\"" + kerberosSpn + "\"");
       }
       edition = args.GetVariable("edition");
-      skip = ODataProvider.StringHelper.GD(edition) || (!edition.Equals("sharepointonline") && !edition.Equals("online"));
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(edition) || (!edition.Equals("sharepointonline") && !edition.Equals("online"));
       if (!skip)
       {
         useSso = ODataProvider.StringHelper.ToBool(args.GetVariable("usesso"), false);
@@ -1195,7 +1195,7 @@ namespace ODataProvider
         client.RB(7);
       }
       cookies = args.GetVariable("cookies");
-      skip = ODataProvider.StringHelper.GD(cookies);
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(cookies);
       if (!skip)
       {
         skip = !cookies.Equals("*");
@@ -1206,7 +1206,7 @@ namespace ODataProvider
         client.By("SPOnlineSecurityCookies=" + cookies);
       }
       firewallServer = args.GetVariable("firewall_server");
-      skip = ODataProvider.StringHelper.GD(firewallServer);
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(firewallServer);
       if (!skip)
       {
         client.a();
@@ -1238,7 +1238,7 @@ namespace ODataProvider
         }
       }
       proxyServer = args.GetVariable("proxy_server");
-      skip = ODataProvider.StringHelper.GD(proxyServer);
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(proxyServer);
       if (!skip)
       {
         client.c();
@@ -1247,13 +1247,13 @@ namespace ODataProvider
         client.BD(args.GetVariable("proxy_user"));
         client.BC(args.GetVariable("proxy_password"));
         client.BQ(ODataProvider.SharePointConnectionBuilder.GetProxySslType(args));
-        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_exceptions"));
+        skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("proxy_exceptions"));
         if (!skip)
         {
           client.By("ProxyExceptionsList=" + args.GetVariable("proxy_exceptions"));
         }
         proxyAuthScheme = "";
-        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_authscheme"));
+        skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("proxy_authscheme"));
         if (!skip)
         {
           proxyAuthScheme = args.GetVariable("proxy_authscheme").ToLower();
@@ -1306,20 +1306,20 @@ namespace ODataProvider
       }
       else
       {
-        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_auto"));
+        skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("proxy_auto"));
         if (!skip)
         {
           proxyAuto = ODataProvider.StringHelper.ToBool(args.GetVariable("proxy_auto"), false);
           client.BA(proxyAuto);
         }
       }
-      skip = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCert"));
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("SSLClientCert"));
       if (!skip)
       {
         certType = ODataProvider.StringHelper.WY(args.GetVariable("SSLClientCertType"));
         certStore = args.GetVariable("SSLClientCert");
-        certPassword = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCertPassword")) ? "" : args.GetVariable("SSLClientCertPassword");
-        certSubject = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCertSubject")) ? "*" : args.GetVariable("SSLClientCertSubject");
+        certPassword = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("SSLClientCertPassword")) ? "" : args.GetVariable("SSLClientCertPassword");
+        certSubject = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("SSLClientCertSubject")) ? "*" : args.GetVariable("SSLClientCertSubject");
         skip = !(certType == -1);
         if (!skip)
         {
@@ -1342,7 +1342,7 @@ namespace ODataProvider
       bool proxyAuto;
       int certType;
       string certStore, certPassword, certSubject;
-      bool skip = ODataProvider.StringHelper.GD(ssoDomain);
+      bool skip = ODataProvider.StringHelper.IsNullOrEmpty(ssoDomain);
       if (!skip)
       {
         client.Js("SSODomain=" + ssoDomain);
@@ -1356,14 +1356,14 @@ namespace ODataProvider
       {
       }
       recordFile = args.GetVariable("recordtofile");
-      skip = ODataProvider.StringHelper.GD(recordFile);
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(recordFile);
       if (!skip)
       {
         client.Js("RecordToFile=\"" + recordFile + "\"");
       }
       client.Js("UserAgent=EvdeFen Data Provider Engine - www.evdefen.com - Accepts: gzip");
       client.Js("SSLIncludeCertChain=True");
-      authScheme = !ODataProvider.StringHelper.GD(args.GetVariable("authscheme")) ? args.GetVariable("authscheme").ToLower() : "none";
+      authScheme = !ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("authscheme")) ? args.GetVariable("authscheme").ToLower() : "none";
       skip = !authScheme.Equals("basic");
       if (!skip)
       {
@@ -1420,24 +1420,24 @@ namespace ODataProvider
           }
         }
       }
-      skip = ODataProvider.StringHelper.GD(args.GetVariable("accesstoken"));
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("accesstoken"));
       if (!skip)
       {
         client.Js("Authorization=" + args.GetVariable("accesstoken"));
       }
-      skip = ODataProvider.StringHelper.GD(args.GetVariable("kerberostoken"));
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("kerberostoken"));
       if (!skip)
       {
         client.Js("KerberosToken=" + args.GetVariable("kerberostoken"));
       }
       kerberosSpn = args.GetVariable("kerberosspn");
-      skip = ODataProvider.StringHelper.GD(kerberosSpn);
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(kerberosSpn);
       if (!skip)
       {
         client.Js("KerberosSPN=\"" + kerberosSpn + "\"");
       }
       edition = args.GetVariable("edition");
-      skip = ODataProvider.StringHelper.GD(edition) || (!edition.Equals("sharepointonline") && !edition.Equals("online"));
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(edition) || (!edition.Equals("sharepointonline") && !edition.Equals("online"));
       if (!skip)
       {
         useSso = ODataProvider.StringHelper.ToBool(args.GetVariable("usesso"), false);
@@ -1450,7 +1450,7 @@ namespace ODataProvider
         client.r(7);
       }
       cookies = args.GetVariable("cookies");
-      skip = ODataProvider.StringHelper.GD(cookies);
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(cookies);
       if (!skip)
       {
         skip = !cookies.Equals("*");
@@ -1461,7 +1461,7 @@ namespace ODataProvider
         client.Js("SPOnlineSecurityCookies=" + cookies);
       }
       firewallServer = args.GetVariable("firewall_server");
-      skip = ODataProvider.StringHelper.GD(firewallServer);
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(firewallServer);
       if (!skip)
       {
         client.m();
@@ -1493,7 +1493,7 @@ namespace ODataProvider
         }
       }
       proxyServer = args.GetVariable("proxy_server");
-      skip = ODataProvider.StringHelper.GD(proxyServer);
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(proxyServer);
       if (!skip)
       {
         client.c();
@@ -1502,13 +1502,13 @@ namespace ODataProvider
         client.q(args.GetVariable("proxy_user"));
         client.T(args.GetVariable("proxy_password"));
         client.P(ODataProvider.SharePointConnectionBuilder.GetProxySslType(args));
-        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_exceptions"));
+        skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("proxy_exceptions"));
         if (!skip)
         {
           client.Js("ProxyExceptionsList=" + args.GetVariable("proxy_exceptions"));
         }
         proxyAuthScheme = "";
-        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_authscheme"));
+        skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("proxy_authscheme"));
         if (!skip)
         {
           proxyAuthScheme = args.GetVariable("proxy_authscheme").ToLower();
@@ -1561,20 +1561,20 @@ namespace ODataProvider
       }
       else
       {
-        skip = ODataProvider.StringHelper.GD(args.GetVariable("proxy_auto"));
+        skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("proxy_auto"));
         if (!skip)
         {
           proxyAuto = ODataProvider.StringHelper.ToBool(args.GetVariable("proxy_auto"), false);
           client.W(proxyAuto);
         }
       }
-      skip = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCert"));
+      skip = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("SSLClientCert"));
       if (!skip)
       {
         certType = ODataProvider.StringHelper.WY(args.GetVariable("SSLClientCertType"));
         certStore = args.GetVariable("SSLClientCert");
-        certPassword = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCertPassword")) ? "" : args.GetVariable("SSLClientCertPassword");
-        certSubject = ODataProvider.StringHelper.GD(args.GetVariable("SSLClientCertSubject")) ? "*" : args.GetVariable("SSLClientCertSubject");
+        certPassword = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("SSLClientCertPassword")) ? "" : args.GetVariable("SSLClientCertPassword");
+        certSubject = ODataProvider.StringHelper.IsNullOrEmpty(args.GetVariable("SSLClientCertSubject")) ? "*" : args.GetVariable("SSLClientCertSubject");
         skip = !(certType == -1);
         if (!skip)
         {
@@ -1589,7 +1589,7 @@ namespace ODataProvider
       {
         string logFile = args.GetVariable("logfile");
         string connectionId, record;
-        bool skip = ODataProvider.StringHelper.GD(logFile);
+        bool skip = ODataProvider.StringHelper.IsNullOrEmpty(logFile);
         if (!skip)
         {
           connectionId = args.GetVariable("ConnectionId");
@@ -1605,13 +1605,13 @@ namespace ODataProvider
             logArgs[1] = "\r\nKerberosLog:" + client.Pe("KerberosLog");
             kerberosLogger.a(kerberosLevel, kerberosFormat, logArgs);
           }
-          skip = client.a() != 4 && client.a() != 5 || ODataProvider.StringHelper.GD(client.Pe("CurrentNTLMUser"));
+          skip = client.a() != 4 && client.a() != 5 || ODataProvider.StringHelper.IsNullOrEmpty(client.Pe("CurrentNTLMUser"));
           if (!skip)
           {
             Logger.V(logFile).a(3, "NTLM Current User:" + client.Pe("CurrentNTLMUser"));
           }
           record = client.Pe("RecordToString");
-          skip = ODataProvider.StringHelper.GD(record);
+          skip = ODataProvider.StringHelper.IsNullOrEmpty(record);
           if (!skip)
           {
             Logger recordLogger = Logger.V(logFile);
@@ -1634,7 +1634,7 @@ namespace ODataProvider
       {
         string logFile = args.GetVariable("logfile");
         string connectionId, record;
-        bool skip = ODataProvider.StringHelper.GD(logFile);
+        bool skip = ODataProvider.StringHelper.IsNullOrEmpty(logFile);
         if (!skip)
         {
           connectionId = args.GetVariable("ConnectionId");
@@ -1650,7 +1650,7 @@ namespace ODataProvider
             logArgs[1] = "\r\nKerberosLog:" + client.pv("KerberosLog");
             kerberosLogger.a(kerberosLevel, kerberosFormat, logArgs);
           }
-          skip = client.W() != 4 && client.W() != 5 || ODataProvider.StringHelper.GD(client.pv("CurrentNTLMUser"));
+          skip = client.W() != 4 && client.W() != 5 || ODataProvider.StringHelper.IsNullOrEmpty(client.pv("CurrentNTLMUser"));
           if (!skip)
           {
             Logger ntlmLogger = Logger.V(logFile);
@@ -1662,7 +1662,7 @@ namespace ODataProvider
             ntlmLogger.a(ntlmLevel, ntlmFormat, logArgs);
           }
           record = client.pv("RecordToString");
-          skip = ODataProvider.StringHelper.GD(record);
+          skip = ODataProvider.StringHelper.IsNullOrEmpty(record);
           if (!skip)
           {
             Logger recordLogger = Logger.V(logFile);
@@ -1685,7 +1685,7 @@ namespace ODataProvider
       {
         string logFile = args.GetVariable("logfile");
         string connectionId, record;
-        bool skip = ODataProvider.StringHelper.GD(logFile);
+        bool skip = ODataProvider.StringHelper.IsNullOrEmpty(logFile);
         if (!skip)
         {
           connectionId = args.GetVariable("ConnectionId");
@@ -1701,7 +1701,7 @@ namespace ODataProvider
             logArgs[1] = "\r\nKerberosLog:" + client.JP("KerberosLog");
             kerberosLogger.a(kerberosLevel, kerberosFormat, logArgs);
           }
-          skip = client.r() != 4 && client.r() != 5 || ODataProvider.StringHelper.GD(client.JP("CurrentNTLMUser"));
+          skip = client.r() != 4 && client.r() != 5 || ODataProvider.StringHelper.IsNullOrEmpty(client.JP("CurrentNTLMUser"));
           if (!skip)
           {
             Logger ntlmLogger = Logger.V(logFile);
@@ -1713,7 +1713,7 @@ namespace ODataProvider
             ntlmLogger.a(ntlmLevel, ntlmFormat, logArgs);
           }
           record = client.JP("RecordToString");
-          skip = ODataProvider.StringHelper.GD(record);
+          skip = ODataProvider.StringHelper.IsNullOrEmpty(record);
           if (!skip)
           {
             Logger recordLogger = Logger.V(logFile);
@@ -1736,7 +1736,7 @@ namespace ODataProvider
       {
         string logFile = args.GetVariable("logfile");
         string connectionId, record;
-        bool skip = ODataProvider.StringHelper.GD(logFile);
+        bool skip = ODataProvider.StringHelper.IsNullOrEmpty(logFile);
         if (!skip)
         {
           connectionId = args.GetVariable("ConnectionId");
@@ -1752,7 +1752,7 @@ namespace ODataProvider
             logArgs[1] = "\r\nKerberosLog:" + client.Gc("KerberosLog");
             kerberosLogger.a(kerberosLevel, kerberosFormat, logArgs);
           }
-          skip = client.a() != 4 && client.a() != 5 || ODataProvider.StringHelper.GD(client.Gc("CurrentNTLMUser"));
+          skip = client.a() != 4 && client.a() != 5 || ODataProvider.StringHelper.IsNullOrEmpty(client.Gc("CurrentNTLMUser"));
           if (!skip)
           {
             Logger ntlmLogger = Logger.V(logFile);
@@ -1764,7 +1764,7 @@ namespace ODataProvider
             ntlmLogger.a(ntlmLevel, ntlmFormat, logArgs);
           }
           record = client.Gc("RecordToString");
-          skip = ODataProvider.StringHelper.GD(record);
+          skip = ODataProvider.StringHelper.IsNullOrEmpty(record);
           if (!skip)
           {
             Logger recordLogger = Logger.V(logFile);
@@ -1787,7 +1787,7 @@ namespace ODataProvider
       {
         string logFile = args.GetVariable("logfile");
         string connectionId, record;
-        bool skip = ODataProvider.StringHelper.GD(logFile);
+        bool skip = ODataProvider.StringHelper.IsNullOrEmpty(logFile);
         if (!skip)
         {
           connectionId = args.GetVariable("ConnectionId");
@@ -1803,7 +1803,7 @@ namespace ODataProvider
             logArgs[1] = "\r\nKerberosLog:" + client.Js("KerberosLog");
             kerberosLogger.a(kerberosLevel, kerberosFormat, logArgs);
           }
-          skip = client.q() != 4 && client.q() != 5 || ODataProvider.StringHelper.GD(client.Js("CurrentNTLMUser"));
+          skip = client.q() != 4 && client.q() != 5 || ODataProvider.StringHelper.IsNullOrEmpty(client.Js("CurrentNTLMUser"));
           if (!skip)
           {
             Logger ntlmLogger = Logger.V(logFile);
@@ -1815,7 +1815,7 @@ namespace ODataProvider
             ntlmLogger.a(ntlmLevel, ntlmFormat, logArgs);
           }
           record = client.Js("RecordToString");
-          skip = ODataProvider.StringHelper.GD(record);
+          skip = ODataProvider.StringHelper.IsNullOrEmpty(record);
           if (!skip)
           {
             Logger recordLogger = Logger.V(logFile);
@@ -1840,7 +1840,7 @@ namespace ODataProvider
         string connectionId;
         bool skip;
         string[] logArgs;
-        skip = ODataProvider.StringHelper.GD(logFile);
+        skip = ODataProvider.StringHelper.IsNullOrEmpty(logFile);
         if (!skip)
         {
           connectionId = args.GetVariable("ConnectionId");
@@ -1863,7 +1863,7 @@ namespace ODataProvider
       {
         string logFile = args.GetVariable("logfile");
         string connectionId, record;
-        bool skip = ODataProvider.StringHelper.GD(logFile);
+        bool skip = ODataProvider.StringHelper.IsNullOrEmpty(logFile);
         if (!skip)
         {
           connectionId = args.GetVariable("ConnectionId");
@@ -1879,7 +1879,7 @@ namespace ODataProvider
             logArgs[1] = "\r\nKerberosLog:" + client.By("KerberosLog");
             kerberosLogger.a(kerberosLevel, kerberosFormat, logArgs);
           }
-          skip = client.K() != 4 && client.K() != 5 || ODataProvider.StringHelper.GD(client.By("CurrentNTLMUser"));
+          skip = client.K() != 4 && client.K() != 5 || ODataProvider.StringHelper.IsNullOrEmpty(client.By("CurrentNTLMUser"));
           if (!skip)
           {
             Logger ntlmLogger = Logger.V(logFile);
@@ -1891,7 +1891,7 @@ namespace ODataProvider
             ntlmLogger.a(ntlmLevel, ntlmFormat, logArgs);
           }
           record = client.By("RecordToString");
-          skip = ODataProvider.StringHelper.GD(record);
+          skip = ODataProvider.StringHelper.IsNullOrEmpty(record);
           if (!skip)
           {
             Logger recordLogger = Logger.V(logFile);
@@ -1941,7 +1941,7 @@ namespace ODataProvider
     public static string NormalizeDateString(string value)
     {
       string result;
-      bool check = !ODataProvider.StringHelper.GD(value);
+      bool check = !ODataProvider.StringHelper.IsNullOrEmpty(value);
       if (!check)
       {
         result = value;
@@ -2048,7 +2048,7 @@ namespace ODataProvider
       NameValueStore templates;
       KeyEnumerator keys;
       string key, result;
-      bool check = !ODataProvider.StringHelper.GD(templateId);
+      bool check = !ODataProvider.StringHelper.IsNullOrEmpty(templateId);
       if (!check)
       {
         result = templateId;
@@ -2091,7 +2091,7 @@ namespace ODataProvider
       string[] segments;
       int count, index;
       DocumentLocation result;
-      bool check = !ODataProvider.StringHelper.GD(itemUrl);
+      bool check = !ODataProvider.StringHelper.IsNullOrEmpty(itemUrl);
       if (!check)
       {
         result = location;
@@ -2171,10 +2171,10 @@ namespace ODataProvider
     public static string FormatValue(string value, string dataType)
     {
       string text = value;
-      text = !ODataProvider.StringHelper.GD(text) ? ODataProvider.StringHelper.EscapeXml(text) : "";
+      text = !ODataProvider.StringHelper.IsNullOrEmpty(text) ? ODataProvider.StringHelper.EscapeXml(text) : "";
       int typeCode = ODataProvider.StringHelper.ToInt(dataType, 16);
       string result;
-      bool check = typeCode != 6 || ODataProvider.StringHelper.GD(text);
+      bool check = typeCode != 6 || ODataProvider.StringHelper.IsNullOrEmpty(text);
       if (!check)
       {
         text = ODataProvider.SharePointConnectionBuilder.ToIsoDateTime(text);
@@ -2193,7 +2193,7 @@ namespace ODataProvider
     public static void ThrowUnlessIgnorable(Exception error)
     {
       string message = ODataProvider.StringHelper.GetMessage(error);
-      bool ignorable = ODataProvider.StringHelper.GD(message) || message.Contains("0x82000006") || message.Contains("0x80070002") || message.Contains("0x80131600");
+      bool ignorable = ODataProvider.StringHelper.IsNullOrEmpty(message) || message.Contains("0x82000006") || message.Contains("0x80070002") || message.Contains("0x80131600");
       if (!ignorable)
       {
         throw new ODataProvider.ClientException(error);
@@ -2202,7 +2202,7 @@ namespace ODataProvider
     static string GetSecurityCookies(string siteUrl)
     {
       string result;
-      bool check = !ODataProvider.StringHelper.GD(siteUrl);
+      bool check = !ODataProvider.StringHelper.IsNullOrEmpty(siteUrl);
       if (!check)
       {
         result = "";
@@ -2216,7 +2216,7 @@ namespace ODataProvider
     static string AppendSubsite(string siteUrl, string subsite)
     {
       string result;
-      bool noSubsite = ODataProvider.StringHelper.GD(subsite);
+      bool noSubsite = ODataProvider.StringHelper.IsNullOrEmpty(subsite);
       if (!noSubsite)
       {
         siteUrl += siteUrl.EndsWith("/") ? subsite : "/" + subsite;
@@ -2304,7 +2304,7 @@ namespace ODataProvider
     public static string CapitalizeFirst(string value)
     {
       string first, rest, result;
-      bool check = !ODataProvider.StringHelper.GD(value);
+      bool check = !ODataProvider.StringHelper.IsNullOrEmpty(value);
       if (!check)
       {
         result = value;

@@ -18,38 +18,38 @@ namespace ODataProvider{
 		}
 		public void Configure(){
 			string sITEURL = this.Config.GetVariable("SiteURL");
-			bool isEmpty = StringHelper.GD(sITEURL);
+			bool isEmpty = StringHelper.IsNullOrEmpty(sITEURL);
 			if (isEmpty){
 				throw ErrorMessages.CreateError("SharePointBase", "The user, password, or site URL cannot be empty.", new object[0]);
 			}else{
 				this.SetSiteUrl(sITEURL);
 			}
 			string user = this.Config.GetVariable("user");
-			isEmpty = StringHelper.GD(user);
+			isEmpty = StringHelper.IsNullOrEmpty(user);
 			if (isEmpty){
 				throw ErrorMessages.CreateError("SharePointBase", "The user, password, or site URL cannot be empty.", new object[0]);
 			}else{
 				this.SetUserName(user);
 			}
 			string password = this.Config.GetVariable("password");
-			isEmpty = StringHelper.GD(password);
+			isEmpty = StringHelper.IsNullOrEmpty(password);
 			if (isEmpty){
 				throw ErrorMessages.CreateError("SharePointBase", "The user, password, or site URL cannot be empty.", new object[0]);
 			}else{
 				this.SetPassword(password);
 			}
 			string head = this.Config.GetVariable("SSODomain");
-			isEmpty = StringHelper.GD(head);
+			isEmpty = StringHelper.IsNullOrEmpty(head);
 			if (!isEmpty){
 				this.SetSsoDomain(head);
 			}
 			string edition = this.Config.GetVariable("edition");
-			this.SetOnline(!StringHelper.GD(edition) && (edition.Equals("sharepointonline") || edition.Equals("online")));
+			this.SetOnline(!StringHelper.IsNullOrEmpty(edition) && (edition.Equals("sharepointonline") || edition.Equals("online")));
 			bool sso = StringHelper.ToBool(this.Config.GetVariable("UseSSO"), false);
 			this.SetUseSso(sso);
 		}
 		public void SetSiteUrl(string location){
-			bool endsWith = !StringHelper.GD(location) && location.EndsWith("/");
+			bool endsWith = !StringHelper.IsNullOrEmpty(location) && location.EndsWith("/");
 			if (endsWith){
 				this.siteUrl = TextHelper.Substring(location, 0, location.Length - 1);
 			}else{
@@ -102,7 +102,7 @@ namespace ODataProvider{
 			}catch (CompileException ex){
 				flag = handler.GetStatusCode() == 400;
 				if (flag){
-					flag = StringHelper.GD(ex.G()) && this.pendingError != null;
+					flag = StringHelper.IsNullOrEmpty(ex.G()) && this.pendingError != null;
 					if (flag){
 						throw this.pendingError;
 					}else{
@@ -132,7 +132,7 @@ namespace ODataProvider{
 		private HttpRequest CreateRequest(CommandArguments args, string url){
 			HttpRequest result = new HttpRequest(args.GetVariables());
 			result.lQ("SSLIncludeCertChain=True");
-			string a = !StringHelper.GD(args.GetVariable("")) ? args.GetVariable("").ToLower() : "none";
+			string a = !StringHelper.IsNullOrEmpty(args.GetVariable("")) ? args.GetVariable("").ToLower() : "none";
 			bool flag = a.Equals("negotiate");
 			if (flag){
 				result.lQ("AllowNTLMFallback=True");
@@ -144,21 +144,21 @@ namespace ODataProvider{
 					result.lQ("FormBasedAuth=True");
 				}
 			}
-			flag = !StringHelper.GD(args.GetVariable("accesstoken"));
+			flag = !StringHelper.IsNullOrEmpty(args.GetVariable("accesstoken"));
 			if (flag){
 				result.lQ("Authorization=" + args.GetVariable("accesstoken"));
 			}
-			flag = !StringHelper.GD(args.GetVariable("kerberostoken"));
+			flag = !StringHelper.IsNullOrEmpty(args.GetVariable("kerberostoken"));
 			if (flag){
 				result.lQ("KerberosToken=" + args.GetVariable("kerberostoken"));
 			}
 			string text = args.GetVariable("kerberosspn");
-			flag = !StringHelper.GD(text);
+			flag = !StringHelper.IsNullOrEmpty(text);
 			if (flag){
 				result.lQ("KerberosSPN=\"" + text + "\"");
 			}
 			string edition = args.GetVariable("edition");
-			flag = !StringHelper.GD(edition) && (edition.Equals("sharepointonline") || edition.Equals("online"));
+			flag = !StringHelper.IsNullOrEmpty(edition) && (edition.Equals("sharepointonline") || edition.Equals("online"));
 			if (flag){
 				bool sso = StringHelper.ToBool(args.GetVariable("usesso"), false);
 				flag = sso;
@@ -167,7 +167,7 @@ namespace ODataProvider{
 				}
 			}
 			string cookies = args.GetVariable("cookies");
-			flag = !StringHelper.GD(cookies);
+			flag = !StringHelper.IsNullOrEmpty(cookies);
 			if (flag){
 				flag = cookies.Equals("*");
 				if (flag){
@@ -182,7 +182,7 @@ namespace ODataProvider{
 		}
 		private static string GetSiteCookies(string urlParam){
 			string result;
-			if (StringHelper.GD(urlParam)){
+			if (StringHelper.IsNullOrEmpty(urlParam)){
 				result = "";
 			}else{
 				result = CookieFactory.tH(urlParam);

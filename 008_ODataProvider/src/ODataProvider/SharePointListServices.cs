@@ -86,12 +86,12 @@ namespace ODataProvider
 				throw (ErrorMessages.CreateError("SharePoint Exception", ExceptionMessages.GetMessage(ex), new object[0]));
 			}
 			
-			if ((StringHelper.GD(RequestData.GetValue("list"))))
+			if ((StringHelper.IsNullOrEmpty(RequestData.GetValue("list"))))
 			{
 				RequestData.AI("list", context.GetVariable("Table"));
 				RequestData.AI("query:table", context.GetVariable("Table"));
 			}
-			if ((!StringHelper.GD(context.GetVariable("id"))))
+			if ((!StringHelper.IsNullOrEmpty(context.GetVariable("id"))))
 			{
 				RequestData.AI("rec:id", context.GetVariable("id"));
 			}
@@ -100,7 +100,7 @@ namespace ODataProvider
 			{
 				maxRows = this.Query.GetSelect().GetLimit();
 			}
-			if ((!StringHelper.GD(RequestData.GetValue("rows@next"))))
+			if ((!StringHelper.IsNullOrEmpty(RequestData.GetValue("rows@next"))))
 			{
 				/// Nextpage token
 				RequestData.AI("itemmarker", RequestData.GetValue("rows@next"));
@@ -153,11 +153,11 @@ namespace ODataProvider
 					ColumnCollection resolvedColumns = new ColumnCollection(ColumnInfoProvider.n(Connection, table.GetCatalog(), table.GetSchema(), Query.GetStatement().GetResolvedTableName(table.GetName())));
 					bool ignoreViewFilter = StringHelper.ToBool(Connection.GetConnectionProperty("IgnoreViewFilter"), true);
 					String viewId = RequestData.GetValue("viewid");
-					if ((!StringHelper.GD(viewId)))
+					if ((!StringHelper.IsNullOrEmpty(viewId)))
 					{
 						ignoreViewFilter = false;
 					}
-					if ((!StringHelper.GD(context.GetVariable("CAMLQuery"))))
+					if ((!StringHelper.IsNullOrEmpty(context.GetVariable("CAMLQuery"))))
 					{
 						RequestData.AI("filter", context.GetVariable("CAMLQuery"));
 					}
@@ -165,7 +165,7 @@ namespace ODataProvider
 					{
 						RequestData.AI("filter", this.StateStore.G("CAMLQuery", this.Query.GetSelect(), resolvedColumns, RequestData.GetValue("edition"), ignoreViewFilter, IsSmallList));
 					}
-					if ((!StringHelper.GD(context.GetVariable("SPSelectColumns"))))
+					if ((!StringHelper.IsNullOrEmpty(context.GetVariable("SPSelectColumns"))))
 					{
 						RequestData.AI("fields", context.GetVariable("SPSelectColumns"));
 					}
@@ -179,12 +179,12 @@ namespace ODataProvider
 					throw (ErrorMessages.CreateError("SharePoint Exception", ExceptionMessages.GetMessage(ex), new object[0]));
 				}
 				/// # Additional query options.
-				if ((!StringHelper.GD(context.GetVariable("QueryOptions"))))
+				if ((!StringHelper.IsNullOrEmpty(context.GetVariable("QueryOptions"))))
 				{
 					RequestData.AI("queryoptions", context.GetVariable("QueryOptions"));
 				}
 				/// set pagesize for the query.
-				if ((!StringHelper.GD(Connection.GetConnectionProperty("pagesize"))))
+				if ((!StringHelper.IsNullOrEmpty(Connection.GetConnectionProperty("pagesize"))))
 				{
 					int pageSize = StringHelper.ToInt(Connection.GetConnectionProperty("pagesize"), -1);
 					/// Do not return more than maxrows if specified.
@@ -209,7 +209,7 @@ namespace ODataProvider
 			bool done = false;
 			bool createMultiLookupIdColumns = StringHelper.ToBool(Connection.GetConnectionProperty("createmultilookupidcolumns"), true);
 			bool createIdColumns = StringHelper.ToBool(Connection.GetConnectionProperty("createidcolumns"), true);
-			if (!StringHelper.GD(Connection.GetConnectionProperty("pagesize")))
+			if (!StringHelper.IsNullOrEmpty(Connection.GetConnectionProperty("pagesize")))
 			{
 				pageSize = StringHelper.ToInt(Connection.GetConnectionProperty("pagesize"));
 			}
@@ -730,7 +730,7 @@ namespace ODataProvider
 			string operationName = context.GetVariable("operationname");
 			//Adds the list to datalist.
 			RequestData.AI("nextpage", RequestData.GetValue("rows@next"));
-			if ((!StringHelper.GD(context.GetVariable("id"))))
+			if ((!StringHelper.IsNullOrEmpty(context.GetVariable("id"))))
 			{
 				string[] idParts = StringHelper.sZ(context.GetVariable("id"), "|");
 				if ((idParts.Length != 2))
@@ -875,15 +875,15 @@ namespace ODataProvider
 				ResultRow column = (ResultRow)PendingErrors.vS(i);
 				if ((column.m("sps:name").ToLower().Equals(columnName.ToLower())))
 				{
-					if ((!StringHelper.GD(column.m("sps:termstoreid"))))
+					if ((!StringHelper.IsNullOrEmpty(column.m("sps:termstoreid"))))
 					{
 						termStoreId = column.m("sps:termstoreid");
 					}
-					if ((!StringHelper.GD(column.m("sps:termsetid"))))
+					if ((!StringHelper.IsNullOrEmpty(column.m("sps:termsetid"))))
 					{
 						termSetId = column.m("sps:termsetid");
 					}
-					if ((!StringHelper.GD(column.m("sps:anchorid"))))
+					if ((!StringHelper.IsNullOrEmpty(column.m("sps:anchorid"))))
 					{
 						anchorId = column.m("sps:anchorid");
 					}
@@ -892,7 +892,7 @@ namespace ODataProvider
 
 			}
 
-			if ((!StringHelper.GD(termStoreId) && !StringHelper.GD(termSetId)))
+			if ((!StringHelper.IsNullOrEmpty(termStoreId) && !StringHelper.IsNullOrEmpty(termSetId)))
 			{
 				///Add the list to datalist.
 				RequestData.AI("termstoreid", termStoreId);
@@ -914,7 +914,7 @@ namespace ODataProvider
 			for (int i = 0; i < PendingErrors.F(); i++)
 			{
 				ResultRow term = (ResultRow)PendingErrors.vS(i);
-				if ((StringHelper.GD(term.m(""))))
+				if ((StringHelper.IsNullOrEmpty(term.m(""))))
 					continue;
 				ResultRow result = ((IRowBuilder)Context.GetWorkItem()).O();
 				result.rH(term.V());
@@ -976,7 +976,7 @@ namespace ODataProvider
             // Get information.
             base.Initialize(context);
             string objectName = context.GetVariable("ObjectName");
-            if (StringHelper.GD(objectName))
+            if (StringHelper.IsNullOrEmpty(objectName))
             {
                 throw (ErrorMessages.CreateError("SharePoint Exception", "The ObjectName must be specified.", new object[0]));
             }
@@ -991,7 +991,7 @@ namespace ODataProvider
                 ///
                 BuilderState assignment = assignments.Items.K(i);
                 RoleMemberReader reader = new RoleMemberReader();
-                if (!StringHelper.GD(assignment.GetValue("MemberDeferred")))
+                if (!StringHelper.IsNullOrEmpty(assignment.GetValue("MemberDeferred")))
                 {
                     RequestData.AI("MemberDeferred", assignment.GetValue("MemberDeferred"));
                     ((BusItemCaller)context).CallWithCallback(new GetRoleAssignmentMemberActivity(), RequestData, reader);

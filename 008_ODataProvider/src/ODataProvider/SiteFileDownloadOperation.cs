@@ -10,7 +10,7 @@ namespace ODataProvider{
 			for (int i = 0; i < n.Length; i++)
 			{
 				string text = n[i];
-				bool flag = StringHelper.GD(request.GetVariable(text));
+				bool flag = StringHelper.IsNullOrEmpty(request.GetVariable(text));
 				if (flag)
 				{
 					throw ErrorMessages.CreateError("500", "The input, '{0}' must be specified.", new object[]

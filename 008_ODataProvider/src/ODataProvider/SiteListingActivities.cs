@@ -31,7 +31,7 @@ internal class ListGroupsActivity : ConnectionCommandBase, IDirectoryListener {
 			try {
 				// A username given as input selects the groups of that user. Without one, the call
 				// with no arguments is used instead.
-				bool noUserName = StringHelper.GD(args.GetVariable("username"));
+				bool noUserName = StringHelper.IsNullOrEmpty(args.GetVariable("username"));
 				if (!noUserName) {
 					this.batch.pi(args.GetVariable("username"));
 				} else {
@@ -353,7 +353,7 @@ internal class ObjectPermissionsActivity : ConnectionCommandBase, IPermissionCal
 				throw ErrorMessages.CreateError("SharePointException", "An ObjectType value must be one of web/list.", new object[0]);
 			}
 			// An object name is required only for lists. A web request may leave it empty.
-			ok = !StringHelper.GD(objectName) || !StringHelper.EqualsIgnoreCase("list", objectType);
+			ok = !StringHelper.IsNullOrEmpty(objectName) || !StringHelper.EqualsIgnoreCase("list", objectType);
 			if (!ok) {
 				throw ErrorMessages.CreateError("SharePointException", "An ObjectName must be specified when the ObjectType is list.", new object[0]);
 			}

@@ -41,7 +41,7 @@ namespace ODataProvider {
     /// to be set on the request.
     /// </summary>
     public static void ConfigureSsoCookie(EvdeFen.Sql.IDataConnection connection, CommandArguments args, BuilderState requestData) {
-      if (StringHelper.GD(requestData.GetValue("url"))) {
+      if (StringHelper.IsNullOrEmpty(requestData.GetValue("url"))) {
         throw ErrorMessages.CreateError("500", "The URL is required", new object[0]);
       }
 
@@ -49,8 +49,8 @@ namespace ODataProvider {
         requestData.AI("UseSSO", "true");
         // When no cookie is cached, a new session is created and its cookie is saved on the
         // connection so later requests reuse it.
-        if (StringHelper.GD(connection.GetConnectionProperty("_ssoCookie"))) {
-          if (!StringHelper.GD(connection.GetConnectionProperty("SSODomain"))) {
+        if (StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("_ssoCookie"))) {
+          if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("SSODomain"))) {
             requestData.AI("SSODomain", connection.GetConnectionProperty("SSODomain"));
           }
           requestData.AI("siteurl", requestData.GetValue("url"));

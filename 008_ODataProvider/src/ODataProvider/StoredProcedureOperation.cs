@@ -45,7 +45,7 @@ internal class StoredProcedureOperation : ODataRequestBuilder, ConnectionCommand
           ValueList<string> tableOptions = null;
           bool isFirstBound = false;
           bool isCollection = false;
-          if (paramInfo != null && StringHelper.GD(collectionTable)) {
+          if (paramInfo != null && StringHelper.IsNullOrEmpty(collectionTable)) {
               isCollection = paramInfo.GetExtraInfo("other:odataparamtype").StartsWith("Collection(");
               isFirstBound = StringHelper.ToBool(paramInfo.GetExtraInfo("other:isfirstbound"), false);
               tableName = paramInfo.GetExtraInfo("other:associatedtable");
@@ -54,7 +54,7 @@ internal class StoredProcedureOperation : ODataRequestBuilder, ConnectionCommand
                 tableOptions = StringHelper.WG(StringHelper.Us(paramInfo.GetExtraInfo("other:values"), true));
               }
           }
-          if (isFirstBound && tableOptions != null && !StringHelper.GD(tableName) && !tableOptions.Contains(tableName)) {
+          if (isFirstBound && tableOptions != null && !StringHelper.IsNullOrEmpty(tableName) && !tableOptions.Contains(tableName)) {
             bool found = false;
             CamlStringBuilder available = new CamlStringBuilder();
             foreach (string option in tableOptions) {
@@ -69,19 +69,19 @@ internal class StoredProcedureOperation : ODataRequestBuilder, ConnectionCommand
             }
             keyColumns.Add(column);
           } else {
-            if (isFirstBound && !StringHelper.GD(tableName) && !paramName.EndsWith("_table")) {
+            if (isFirstBound && !StringHelper.IsNullOrEmpty(tableName) && !paramName.EndsWith("_table")) {
                 keyColumns.Add(column);
             }
           }
-          if (isFirstBound && !StringHelper.GD(tableName) && boundTable == null && !isCollection) {
+          if (isFirstBound && !StringHelper.IsNullOrEmpty(tableName) && boundTable == null && !isCollection) {
             boundTable = tableName;
             boundParamName = paramInfo.GetExtraInfo("other:odataparamname");
           } else {
-              if (isFirstBound && !StringHelper.GD(tableName) && collectionTable == null && isCollection) {
+              if (isFirstBound && !StringHelper.IsNullOrEmpty(tableName) && collectionTable == null && isCollection) {
                   collectionTable = tableName;
                   boundParamName = paramInfo.GetExtraInfo("other:odataparamname");
               } else {
-                  if (isFirstBound && !StringHelper.GD(tableName) && !boundTable.Equals(tableName)) {
+                  if (isFirstBound && !StringHelper.IsNullOrEmpty(tableName) && !boundTable.Equals(tableName)) {
                       if (paramInfo.GetExtraInfo("other:odataparamname").Equals(boundParamName) && paramName.EndsWith("_table")) {
                           boundTable = tableName;
                       } else {
@@ -107,12 +107,12 @@ internal class StoredProcedureOperation : ODataRequestBuilder, ConnectionCommand
         }
         CamlStringBuilder url = new CamlStringBuilder();
         string postData = null;
-        if (!StringHelper.GD(collectionTable)) {
+        if (!StringHelper.IsNullOrEmpty(collectionTable)) {
           EvdeFen.Sql.TableInfo table = ColumnProvider.Y(args, collectionTable, false);
           url.vQ(table.GetExtraInfo("other:TableHref"));
           unqualifiedName = false;
         } else {
-          if (!StringHelper.GD(boundTable)) {
+          if (!StringHelper.IsNullOrEmpty(boundTable)) {
             EvdeFen.Sql.TableInfo table = ColumnProvider.Y(args, boundTable, false);
             ColumnResolver columns = ColumnProvider.l(args, boundTable);
             if (table == null || columns == null) {
@@ -133,7 +133,7 @@ internal class StoredProcedureOperation : ODataRequestBuilder, ConnectionCommand
                 }
                 EvdeFen.Sql.SpParameterInfo candidateInfo = parameters.FindParameter(candidateName);
                 string hierarchy = candidateInfo.GetExtraInfo("other:heirarchy");
-                if (!StringHelper.GD(hierarchy)) {
+                if (!StringHelper.IsNullOrEmpty(hierarchy)) {
                     string hierarchyColumn = hierarchy.Substring(hierarchy.IndexOf('.') + 1);
                     if (StringHelper.EqualsIgnoreCase(keyColumn.GetColumnName(), hierarchyColumn)) {
                       keyInput = candidate;
@@ -145,7 +145,7 @@ internal class StoredProcedureOperation : ODataRequestBuilder, ConnectionCommand
               if (keyInput == null) {
                 throw new CompileException("500", "Missing primary key input for [" + keyColumn.GetTableName() + "." + keyColumn.GetColumnName() + "].");
               }
-              if (StringHelper.GD(keyInput.GetValueExpr().Evaluate().GetValueAsString(null))) {
+              if (StringHelper.IsNullOrEmpty(keyInput.GetValueExpr().Evaluate().GetValueAsString(null))) {
                 throw new CompileException("500", "Missing primary key input for parameter [" + keyInput.GetColumnName() + "].");
               }
               keyInputs.O(keyName, keyInput);
@@ -181,10 +181,10 @@ internal class StoredProcedureOperation : ODataRequestBuilder, ConnectionCommand
               url.vQ(tableHref);
             }
           } else {
-            if (!StringHelper.GD(ServiceUrl)) {
+            if (!StringHelper.IsNullOrEmpty(ServiceUrl)) {
               url.vQ(ServiceUrl);
             } else {
-                if (!StringHelper.GD(RequestData.GetValue("url"))) {
+                if (!StringHelper.IsNullOrEmpty(RequestData.GetValue("url"))) {
                     url.vQ(RequestData.GetValue("url"));
                 }
             }
@@ -237,7 +237,7 @@ internal class StoredProcedureOperation : ODataRequestBuilder, ConnectionCommand
             ColumnResolver tableColumns = null;
             EvdeFen.Sql.TableInfo tableInfo = null;
             NamedText entity = null;
-            if (!StringHelper.GD(group.AssociatedTable)) {
+            if (!StringHelper.IsNullOrEmpty(group.AssociatedTable)) {
               entity = new NamedText();
               tableInfo = ColumnProvider.Y(args, group.AssociatedTable, true);
               tableColumns = ColumnProvider.B(args, tableInfo.GetCatalogName(), tableInfo.GetSchemaName(), group.AssociatedTable);
@@ -264,7 +264,7 @@ internal class StoredProcedureOperation : ODataRequestBuilder, ConnectionCommand
                 values.O(value.Name.ToLower(), value);
               } else {
                 string memberType = memberInfo.GetExtraInfo("other:odataparamtype");
-                if (!StringHelper.GD(memberType) && (memberType.StartsWith("Edm.") || memberType.StartsWith("Collection(Edm.") || memberType.StartsWith("#Collection(Edm."))) {
+                if (!StringHelper.IsNullOrEmpty(memberType) && (memberType.StartsWith("Edm.") || memberType.StartsWith("Collection(Edm.") || memberType.StartsWith("#Collection(Edm."))) {
                   ColumnMetadata value = new ColumnMetadata();
                   value.Name = memberInfo.GetParameterName();
                   value.InternalDataType = memberType;
@@ -305,7 +305,7 @@ internal class StoredProcedureOperation : ODataRequestBuilder, ConnectionCommand
         bool hasPrimitiveCollection = false;
         string resultPath = "";
         bool returnsComplexType = StringHelper.ToBool(procedure.GetExtraInfo("other:returnscomplextype"), false);
-        if (!returnsComplexType || StringHelper.GD(procedure.GetExtraInfo("other:returnsname"))) {
+        if (!returnsComplexType || StringHelper.IsNullOrEmpty(procedure.GetExtraInfo("other:returnsname"))) {
           for (int i = 0; i < parameters.e(); i++) {
             if (parameters.GetParamType2(i) == 6 || parameters.GetParamType2(i) == 2) {
               outputCount++;
@@ -351,13 +351,13 @@ internal class StoredProcedureOperation : ODataRequestBuilder, ConnectionCommand
     parameter.InternalDataType = column.GetExtraInfo("other:internaldatatype");
     
     parameter.SchemaNamespace = column.GetExtraInfo("other:schemanamespace");
-    if(!StringHelper.GD(column.GetExtraInfo("other:iscollection"))) {
+    if(!StringHelper.IsNullOrEmpty(column.GetExtraInfo("other:iscollection"))) {
       parameter.IsCollection = StringHelper.ToBool(column.GetExtraInfo("other:iscollection"), false);
     }
     
     parameter.IsKey = column.GetIsKey();
     parameter.IsNavigation = StringHelper.ToBool(column.GetExtraInfo("other:isnavigation"), false);
-    if(parameter.IsNavigation || (!StringHelper.GD(column.GetExtraInfo("other:navproperty")) && BindOnNavigations)) {
+    if(parameter.IsNavigation || (!StringHelper.IsNullOrEmpty(column.GetExtraInfo("other:navproperty")) && BindOnNavigations)) {
       parameter.NavigationEntitySet = column.GetExtraInfo("other:navigationentityset");
       parameter.NavigationIsCollection = column.GetExtraInfo("other:naviscollection");
       parameter.Remarks = column.GetExtraInfo("other:navproperty");

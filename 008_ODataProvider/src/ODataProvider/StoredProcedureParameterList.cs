@@ -48,7 +48,7 @@ namespace ODataProvider
                 for (int i = 0; i < this.e(); i++)
                 {
                     SpParameterInfo info = this.h(i);
-                    if (!(StringHelper.GD(a) || TextHelper.EqualsIgnoreCase(a, info.GetProcedureName())))
+                    if (!(StringHelper.IsNullOrEmpty(a) || TextHelper.EqualsIgnoreCase(a, info.GetProcedureName())))
                     {
                         continue;
                     }

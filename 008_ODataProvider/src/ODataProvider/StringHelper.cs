@@ -95,13 +95,13 @@ namespace ODataProvider
 		public static string Format(string format, object first, object second) { return string.Format(format, first, second); }
 
 		/// <summary>The path of a folder within a location.</summary>
-		public static string G(string location, string folder, bool unused) { return GD(location) ? folder : System.IO.Path.Combine(location, folder); }
+		public static string G(string location, string folder, bool unused) { return IsNullOrEmpty(location) ? folder : System.IO.Path.Combine(location, folder); }
 
 		/// <summary>Whether two texts compare as expected under the comparison (a System.StringComparison value).</summary>
 		public static bool G(string first, int comparison, string second, int expected) { return string.Compare(first, second, (StringComparison)comparison) == expected; }
 
 		/// <summary>The folder of a file path ("" when it has none).</summary>
-		public static string Y(string path) { return GD(path) ? "" : (System.IO.Path.GetDirectoryName(path) ?? ""); }
+		public static string Y(string path) { return IsNullOrEmpty(path) ? "" : (System.IO.Path.GetDirectoryName(path) ?? ""); }
 
 		/// <summary>The upper-case form of an identifier (null stays null).</summary>
 		public static string ToUpperCase(string text) { return text == null ? null : text.ToUpperInvariant(); }
@@ -126,7 +126,7 @@ namespace ODataProvider
 		public static string EG(string location) { return location == null ? null : Environment.ExpandEnvironmentVariables(location); }
 
 		/// <summary>Whether a file or folder stands at the path.</summary>
-		public static bool j(string path) { return !GD(path) && (System.IO.Directory.Exists(path) || System.IO.File.Exists(path)); }
+		public static bool j(string path) { return !IsNullOrEmpty(path) && (System.IO.Directory.Exists(path) || System.IO.File.Exists(path)); }
 
 		/// <summary>Creates the folder (and the folders above it).</summary>
 		public static void CreateDirectory(string path) { System.IO.Directory.CreateDirectory(path); }
@@ -135,10 +135,10 @@ namespace ODataProvider
 		public static string Gb(string path) { return path == null ? null : path.TrimEnd('/', '\\'); }
 
 		/// <summary>Whether the path is absolute.</summary>
-		public static bool Gx(string path) { return !GD(path) && System.IO.Path.IsPathRooted(path); }
+		public static bool Gx(string path) { return !IsNullOrEmpty(path) && System.IO.Path.IsPathRooted(path); }
 
 		/// <summary>The path of a file within a folder.</summary>
-		public static string N(string folder, string file) { return GD(folder) ? file : System.IO.Path.Combine(folder, file); }
+		public static string N(string folder, string file) { return IsNullOrEmpty(folder) ? file : System.IO.Path.Combine(folder, file); }
 
 		/// <summary>The text of a file.</summary>
 		public static string s(string path) { return System.IO.File.ReadAllText(path); }
@@ -169,7 +169,7 @@ namespace ODataProvider
 		public static string jR(string separator, string[] items, bool skipEmpty)
 		{
 			System.Collections.Generic.List<string> kept = new System.Collections.Generic.List<string>();
-			foreach (string item in items) if (!skipEmpty || !GD(item)) kept.Add(item);
+			foreach (string item in items) if (!skipEmpty || !IsNullOrEmpty(item)) kept.Add(item);
 			return string.Join(separator, kept.ToArray());
 		}
 
@@ -195,14 +195,14 @@ namespace ODataProvider
 		/// <summary>The value of a secret setting hidden ("********"); other settings unchanged.</summary>
 		public static string jS(string name, string value, string[] secretNames)
 		{
-			if (EqualsIgnoreCase(name, "password") || sM(secretNames, name) > -1) return GD(value) ? value : "********";
+			if (EqualsIgnoreCase(name, "password") || sM(secretNames, name) > -1) return IsNullOrEmpty(value) ? value : "********";
 			return value;
 		}
 
 		/// <summary>A connection string with the values of its secret settings hidden.</summary>
 		public static string jy(string connectionString, bool unused, string[] secretNames)
 		{
-			if (GD(connectionString)) return connectionString;
+			if (IsNullOrEmpty(connectionString)) return connectionString;
 			System.Text.StringBuilder result = new System.Text.StringBuilder();
 			foreach (string pair in connectionString.Split(';'))
 			{

@@ -46,12 +46,12 @@ namespace ODataProvider
       {
          // JSON is checked first, so a content type that mentions both json and xml is treated as
          // JSON. Any other type is stored as given and makes Write record an error.
-         if (!StringHelper.GD(contenttype) && contenttype.ToLower().Contains("json"))
+         if (!StringHelper.IsNullOrEmpty(contenttype) && contenttype.ToLower().Contains("json"))
          {
             this.PayloadFormat = "JSON";
             return;
          }
-         if (!StringHelper.GD(contenttype) && (contenttype.Contains("xml") || contenttype.Contains("atom")))
+         if (!StringHelper.IsNullOrEmpty(contenttype) && (contenttype.Contains("xml") || contenttype.Contains("atom")))
          {
             this.PayloadFormat = "XML";
             return;
@@ -277,7 +277,7 @@ namespace ODataProvider
 
       public void ReadFeed(string text, string contenttype)
       {
-         if (!StringHelper.GD(contenttype) && contenttype.ToLower().Contains("json"))
+         if (!StringHelper.IsNullOrEmpty(contenttype) && contenttype.ToLower().Contains("json"))
             this.PayloadFormat = "JSON";
          else
             this.PayloadFormat = "XML";
@@ -457,7 +457,7 @@ namespace ODataProvider
                // opened this title. An entry without a name attribute takes its title text as its
                // name.
                TableEntry tbl = tables.s();
-               if (StringHelper.GD(tbl.Name))
+               if (StringHelper.IsNullOrEmpty(tbl.Name))
                   tbl.Name = this.text;
                tbl.Title = this.text;
             }

@@ -15,7 +15,7 @@ namespace ODataProvider{
 			bool flag = Connection.GetBoolProperty("AllowResourceUrl", false);
 			RequestData.AI("allowresourceurl", string.Concat(flag));
 			RequestData.AI("addHeadersToOutput", "true");
-			bool flag3 = UseCsrfToken && StringHelper.GD(Connection.GetConnectionProperty("_sapcsrftoken"));
+			bool flag3 = UseCsrfToken && StringHelper.IsNullOrEmpty(Connection.GetConnectionProperty("_sapcsrftoken"));
 			if (flag3)
 			{
 				RequestData.AddValue("header:name", "X-CSRF-Token");

@@ -21,22 +21,22 @@ internal class UpdateGroup : ConnectionCommandBase {
       // given keep their server values.
       this.batch.Y();
       // Every field is written at index 0, so only the first value of each input is used.
-      if (!StringHelper.GD(args.GetVariable("name"))) {
+      if (!StringHelper.IsNullOrEmpty(args.GetVariable("name"))) {
         this.batch.i(0, args.GetVariableAt("name",0));
       }
-      if (!StringHelper.GD(args.GetVariable("newname"))) {
+      if (!StringHelper.IsNullOrEmpty(args.GetVariable("newname"))) {
         this.batch.e(0, args.GetVariableAt("newname",0));
       }
-      if (!StringHelper.GD(args.GetVariable("description"))) {
+      if (!StringHelper.IsNullOrEmpty(args.GetVariable("description"))) {
         this.batch.s(0, args.GetVariableAt("description",0));
       }
-      if (!StringHelper.GD(args.GetVariable("ownerlogin"))) {
+      if (!StringHelper.IsNullOrEmpty(args.GetVariable("ownerlogin"))) {
         this.batch.O(0, args.GetVariableAt("ownerlogin",0));
       }
-      if (!StringHelper.GD(args.GetVariable("defaultlogin"))) {
+      if (!StringHelper.IsNullOrEmpty(args.GetVariable("defaultlogin"))) {
         this.batch.r(0, args.GetVariableAt("defaultlogin",0));
       }
-      if (!StringHelper.GD(args.GetVariable("ownertype"))) {
+      if (!StringHelper.IsNullOrEmpty(args.GetVariable("ownertype"))) {
         // Any owner type other than "user", ignoring case, is treated as a group (1).
         if (args.GetVariableAt("ownertype",0).ToLower().Equals("user")) {
           this.batch.u(0, 0);

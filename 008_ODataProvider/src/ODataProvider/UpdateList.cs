@@ -21,66 +21,66 @@ namespace ODataProvider
 			var list = args.GetVariable("list");
 			try
 			{
-				if (!StringHelper.GD(args.GetVariable("allowmultiresponses")))
+				if (!StringHelper.IsNullOrEmpty(args.GetVariable("allowmultiresponses")))
 				{
 					// Each property is written and logged separately, so a failure on one leaves
 					// earlier properties already changed.
 					request.m(list, "AllowMultiResponses", args.GetVariable("allowmultiresponses"));
 					SharePointConnectionBuilder.LogDiagnosticsGc(args, request);
 				}
-				if (!StringHelper.GD(args.GetVariable("description")))
+				if (!StringHelper.IsNullOrEmpty(args.GetVariable("description")))
 				{
 					request.m(list, "Description", args.GetVariable("description"));
 					SharePointConnectionBuilder.LogDiagnosticsGc(args, request);
 				}
-				if (!StringHelper.GD(args.GetVariable("direction")))
+				if (!StringHelper.IsNullOrEmpty(args.GetVariable("direction")))
 				{
 					request.m(list, "Direction", args.GetVariable("direction"));
 					SharePointConnectionBuilder.LogDiagnosticsGc(args, request);
 				}
-				if (!StringHelper.GD(args.GetVariable("enableassignedtoemail")))
+				if (!StringHelper.IsNullOrEmpty(args.GetVariable("enableassignedtoemail")))
 				{
 					request.m(list, "EnableAssignedToEmail", args.GetVariable("enableassignedtoemail"));
 					SharePointConnectionBuilder.LogDiagnosticsGc(args, request);
 				}
-				if (!StringHelper.GD(args.GetVariable("enableattachments")))
+				if (!StringHelper.IsNullOrEmpty(args.GetVariable("enableattachments")))
 				{
 					request.m(list, "EnableAttachments", args.GetVariable("enableattachments"));
 					SharePointConnectionBuilder.LogDiagnosticsGc(args, request);
 				}
-				if (!StringHelper.GD(args.GetVariable("enablemoderation")))
+				if (!StringHelper.IsNullOrEmpty(args.GetVariable("enablemoderation")))
 				{
 					request.m(list, "EnableModeration", args.GetVariable("enablemoderation"));
 					SharePointConnectionBuilder.LogDiagnosticsGc(args, request);
 				}
-				if (!StringHelper.GD(args.GetVariable("enableversioning")))
+				if (!StringHelper.IsNullOrEmpty(args.GetVariable("enableversioning")))
 				{
 					request.m(list, "EnableVersioning", args.GetVariable("enableversioning"));
 					SharePointConnectionBuilder.LogDiagnosticsGc(args, request);
 				}
-				if (!StringHelper.GD(args.GetVariable("hidden")))
+				if (!StringHelper.IsNullOrEmpty(args.GetVariable("hidden")))
 				{
 					request.m(list, "Hidden", args.GetVariable("hidden"));
 					SharePointConnectionBuilder.LogDiagnosticsGc(args, request);
 				}
-				if (!StringHelper.GD(args.GetVariable("multipledatalist")))
+				if (!StringHelper.IsNullOrEmpty(args.GetVariable("multipledatalist")))
 				{
 					request.m(list, "MultipleDataList", args.GetVariable("multipledatalist"));
 					SharePointConnectionBuilder.LogDiagnosticsGc(args, request);
 				}
-				if (!StringHelper.GD(args.GetVariable("ordered")))
+				if (!StringHelper.IsNullOrEmpty(args.GetVariable("ordered")))
 				{
 					request.m(list, "Ordered", args.GetVariable("ordered"));
 					SharePointConnectionBuilder.LogDiagnosticsGc(args, request);
 				}
-				if (!StringHelper.GD(args.GetVariable("showuser")))
+				if (!StringHelper.IsNullOrEmpty(args.GetVariable("showuser")))
 				{
 					request.m(list, "ShowUser", args.GetVariable("showuser"));
 					SharePointConnectionBuilder.LogDiagnosticsGc(args, request);
 				}
 				// Title is set last, so the other properties are still addressed by the list's
 				// name before any rename.
-				if (!StringHelper.GD(args.GetVariable("title")))
+				if (!StringHelper.IsNullOrEmpty(args.GetVariable("title")))
 				{
 					request.m(list, "Title", args.GetVariable("title"));
 				}

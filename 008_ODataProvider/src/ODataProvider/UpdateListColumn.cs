@@ -40,35 +40,35 @@ namespace ODataProvider
 			{
 				throw ErrorMessages.CreateError("500", "The {0} column is not found.", new string[] { columnName });
 			}
-			if (!StringHelper.GD(args.GetVariable("DisplayName")))
+			if (!StringHelper.IsNullOrEmpty(args.GetVariable("DisplayName")))
 			{
 				requestBuilder.V(0, args.GetVariable("DisplayName"));
 			}
-			if (!StringHelper.GD(args.GetVariable("DefaultValue")))
+			if (!StringHelper.IsNullOrEmpty(args.GetVariable("DefaultValue")))
 			{
 				requestBuilder.Y(0, args.GetVariable("DefaultValue"));
 			}
-			if (!StringHelper.GD(args.GetVariable("ColumnType")))
+			if (!StringHelper.IsNullOrEmpty(args.GetVariable("ColumnType")))
 			{
 				requestBuilder.a(0, SharePointConnectionBuilder.MapColumnType(args.GetVariable("ColumnType")));
 			}
-			if (!StringHelper.GD(args.GetVariable("MaxLength")))
+			if (!StringHelper.IsNullOrEmpty(args.GetVariable("MaxLength")))
 			{
 				// A MaxLength that cannot be parsed falls back to 2000.
 				int maxLength = StringHelper.ToInt(args.GetVariable("MaxLength"), 2000);
 				requestBuilder.q(0, maxLength);
 			}
-			if (!StringHelper.GD(args.GetVariable("PrimaryKey")))
+			if (!StringHelper.IsNullOrEmpty(args.GetVariable("PrimaryKey")))
 			{
 				bool primaryKey = StringHelper.ToBool(args.GetVariable("PrimaryKey"), false);
 				requestBuilder.u(0, primaryKey);
 			}
-			if (!StringHelper.GD(args.GetVariable("ReadOnly")))
+			if (!StringHelper.IsNullOrEmpty(args.GetVariable("ReadOnly")))
 			{
 				bool readOnly = StringHelper.ToBool(args.GetVariable("ReadOnly"), false);
 				requestBuilder.W(0, readOnly);
 			}
-			if (!StringHelper.GD(args.GetVariable("Required")))
+			if (!StringHelper.IsNullOrEmpty(args.GetVariable("Required")))
 			{
 				bool required = StringHelper.ToBool(args.GetVariable("Required"), false);
 				requestBuilder.G(0, required);

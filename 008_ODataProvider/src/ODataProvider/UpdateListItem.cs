@@ -25,7 +25,7 @@ namespace ODataProvider
 				// Setting the list is inside the try so a BatchException here is logged and
 				// rethrown as a ClientException.
 				request.X(args.GetVariable("list"));
-				if (!StringHelper.GD(args.GetVariable("continueonerror")))
+				if (!StringHelper.IsNullOrEmpty(args.GetVariable("continueonerror")))
 				{
 					request.Pe("ContinueOnError=" + args.GetVariable("continueonerror"));
 				}
@@ -46,7 +46,7 @@ namespace ODataProvider
 
 			try
 			{
-				if (!StringHelper.GD(args.GetVariable("itemcount")))
+				if (!StringHelper.IsNullOrEmpty(args.GetVariable("itemcount")))
 				{
 					var itemCount = StringHelper.ToInt(args.GetVariable("itemcount"));
 					for (var item = 0; item < itemCount; item++)
@@ -63,13 +63,13 @@ namespace ODataProvider
 							// The value is looked up by the field's name and the item index, so
 							// field "Title" of item 2 reads Title#3 style input at index 2.
 							var value = args.GetVariableAt(request.e(item), item);
-							value = !StringHelper.GD(value) ? StringHelper.EscapeXml(value) : "";
+							value = !StringHelper.IsNullOrEmpty(value) ? StringHelper.EscapeXml(value) : "";
 							var format = args.GetVariableAt("format", field);
-							if (!StringHelper.GD(format))
+							if (!StringHelper.IsNullOrEmpty(format))
 							{
 								format = format.ToLower();
 								// An empty datetime value is left empty rather than converted.
-								if (format.Equals("datetime") && !StringHelper.GD(value))
+								if (format.Equals("datetime") && !StringHelper.IsNullOrEmpty(value))
 								{
 									value = SharePointConnectionBuilder.ToIsoDateTime(value);
 								}
@@ -112,7 +112,7 @@ namespace ODataProvider
 				SharePointConnectionBuilder.LogDiagnosticsWithException(args, request, ex);
 				// In batch mode an error with code 909 is logged but not thrown, so the remaining
 				// results are still returned; single-item mode always throws.
-				if (StringHelper.GD(args.GetVariable("itemcount")) || ex.G() != 909)
+				if (StringHelper.IsNullOrEmpty(args.GetVariable("itemcount")) || ex.G() != 909)
 				{
 					throw new ClientException(ex);
 				}
@@ -120,7 +120,7 @@ namespace ODataProvider
 			SharePointConnectionBuilder.LogDiagnostics(args, request);
 			// Single-item mode reports one affected row; batch mode returns the raw SOAP response
 			// instead.
-			if (StringHelper.GD(args.GetVariable("itemcount")))
+			if (StringHelper.IsNullOrEmpty(args.GetVariable("itemcount")))
 			{
 				args.SetProperty("result", "true");
 				args.SetProperty("@affectedrows", "1");

@@ -20,20 +20,20 @@ namespace ODataProvider
 			{
 				// The role edit is staged at index 0 before its fields are set and committed.
 				request.h();
-				if (!StringHelper.GD(args.GetVariable("name")))
+				if (!StringHelper.IsNullOrEmpty(args.GetVariable("name")))
 				{
 					request.c(0, args.GetVariable("name"));
 				}
-				if (!StringHelper.GD(args.GetVariable("description")))
+				if (!StringHelper.IsNullOrEmpty(args.GetVariable("description")))
 				{
 					request.h(0, args.GetVariable("description"));
 				}
-				if (!StringHelper.GD(args.GetVariable("permissions")))
+				if (!StringHelper.IsNullOrEmpty(args.GetVariable("permissions")))
 				{
 					// Permissions must parse as a number; the role's permissions are a long value.
 					request.P(0, StringHelper.ToInt(args.GetVariable("permissions")));
 				}
-				if (!StringHelper.GD(args.GetVariable("newname")))
+				if (!StringHelper.IsNullOrEmpty(args.GetVariable("newname")))
 				{
 					// The rename is set after the old name so the role is still found by its
 					// current name.

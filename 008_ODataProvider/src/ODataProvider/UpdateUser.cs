@@ -22,19 +22,19 @@ namespace ODataProvider
 			{
 				// The user edit is staged at index 0; every setter below targets that slot.
 				request.m();
-				if (!StringHelper.GD(args.GetVariable("name")))
+				if (!StringHelper.IsNullOrEmpty(args.GetVariable("name")))
 				{
 					request.Y(0, args.GetVariable("name"));
 				}
-				if (!StringHelper.GD(args.GetVariable("loginname")))
+				if (!StringHelper.IsNullOrEmpty(args.GetVariable("loginname")))
 				{
 					request.X(0, args.GetVariable("loginname"));
 				}
-				if (!StringHelper.GD(args.GetVariable("email")))
+				if (!StringHelper.IsNullOrEmpty(args.GetVariable("email")))
 				{
 					request.j(0, args.GetVariable("email"));
 				}
-				if (!StringHelper.GD(args.GetVariable("notes")))
+				if (!StringHelper.IsNullOrEmpty(args.GetVariable("notes")))
 				{
 					request.m(0, args.GetVariable("notes"));
 				}

@@ -22,7 +22,7 @@ namespace ODataProvider
 			var fileContent = args.GetVariable("filecontent");
 			var location = SharePointConnectionBuilder.CreateItemLocation(args.GetVariable("siteurl"), args.GetVariable("library"), args.GetVariable("name"));
 			// With no name given, the file service supplies one derived from the file path.
-			if (StringHelper.GD(location.a))
+			if (StringHelper.IsNullOrEmpty(location.a))
 			{
 				var fileService = (FileService)args.GetService("file.service");
 				try
@@ -40,7 +40,7 @@ namespace ODataProvider
 				request.s(location.I);
 				// Content given inline takes priority over the file path; the path is used only
 				// when the content is empty.
-				if (!StringHelper.GD(fileContent))
+				if (!StringHelper.IsNullOrEmpty(fileContent))
 				{
 					var content = new BinaryStream(StringHelper.bC(fileContent));
 					request.sX(content);
@@ -54,7 +54,7 @@ namespace ODataProvider
 				args.SetProperty("result", "true");
 				// The ID lookup runs only when ReturnID is exactly "true" as judged by the
 				// helper's comparison.
-				if (!StringHelper.GD(args.GetVariable("ReturnID")) && StringHelper.EqualsIgnoreCase(args.GetVariable("ReturnID"), "true"))
+				if (!StringHelper.IsNullOrEmpty(args.GetVariable("ReturnID")) && StringHelper.EqualsIgnoreCase(args.GetVariable("ReturnID"), "true"))
 				{
 					var transferred = SharePointConnectionBuilder.RunRequest(context, request.JP("TransferredData"));
 					var keys = transferred.GetNames();
@@ -72,7 +72,7 @@ namespace ODataProvider
 					{
 						// The item is looked up in "list", by the given name or else by the name
 						// used for the upload.
-						var itemLocation = SharePointConnectionBuilder.CreateItemLocation(args.GetVariable("siteurl"), args.GetVariable("list"), StringHelper.GD(args.GetVariable("name")) ? location.a : args.GetVariable("name"));
+						var itemLocation = SharePointConnectionBuilder.CreateItemLocation(args.GetVariable("siteurl"), args.GetVariable("list"), StringHelper.IsNullOrEmpty(args.GetVariable("name")) ? location.a : args.GetVariable("name"));
 						request.s(itemLocation.I);
 						request.sr(itemLocation.a);
 						args.SetProperty("ID", request.sJ("/soap:Envelope/soap:Body/GetListItemsResponse/GetListItemsResult/listitems/rs:data/z:row[1]/@ows_ID"));

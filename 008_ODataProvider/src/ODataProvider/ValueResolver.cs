@@ -18,7 +18,7 @@ namespace ODataProvider
             if (language.Equals(Localizer.C))
             {
                 string replacement = overrides.e(text);
-                if (!StringHelper.GD(replacement))
+                if (!StringHelper.IsNullOrEmpty(replacement))
                 {
                     result = replacement;
                 }

@@ -494,7 +494,7 @@ namespace ODataProvider {
 
 			path = "";
 			for (int index = 0; index < segments.Length; index++) {
-				if (!StringHelper.GD(segments[index])) {
+				if (!StringHelper.IsNullOrEmpty(segments[index])) {
 					int colon = segments[index].IndexOf(':');
 					string segment = segments[index];
 					// Only the last segment can carry a predicate. Whitespace and &quot; are
@@ -597,7 +597,7 @@ namespace ODataProvider {
 					}
 				}
 				// The prefix is added only to names without a namespace colon.
-				if (!StringHelper.GD(namePrefix) && column.IndexOf(':') < 0) {
+				if (!StringHelper.IsNullOrEmpty(namePrefix) && column.IndexOf(':') < 0) {
 					column = namePrefix + ":" + column;
 				}
 				if (lowerCaseNames && IsCacheContent()) {
@@ -1034,7 +1034,7 @@ namespace ODataProvider {
 						column = plainAttribute;
 					} else if (hasJoinedColumns && (joinedColumnMap.ContainsKey(joinAttribute) || (joinedColumnMap.ContainsKey(plainAttribute) && !ignoredPaths.ContainsKey(plainAttribute)))) {
 						column = joinAttribute;
-						if (StringHelper.GD((string) joinedColumnMap.r(joinAttribute))) {
+						if (StringHelper.IsNullOrEmpty((string) joinedColumnMap.r(joinAttribute))) {
 							column = plainAttribute;
 						}
 						if (inValueGroup) {
@@ -1060,7 +1060,7 @@ namespace ODataProvider {
 					} else {
 						if ((includeUnmapped || inWrapper) && inRepeatGroup) {
 							column = GetRawColumnName("/") + "@" + xmlReader.GetNameB(index);
-							if (useNamespacePrefix && !StringHelper.GD(currentPrefix)) {
+							if (useNamespacePrefix && !StringHelper.IsNullOrEmpty(currentPrefix)) {
 								column = currentPrefix + ":" + column;
 							}
 						}
@@ -1126,7 +1126,7 @@ namespace ODataProvider {
 					}
 				} else if (hasJoinedColumns && (joinedColumnMap.ContainsKey(joinPath) || (joinedColumnMap.ContainsKey(path) && !ignoredPaths.ContainsKey(path)))) {
 					column = joinPath;
-					if (StringHelper.GD((string) joinedColumnMap.r(joinPath))) {
+					if (StringHelper.IsNullOrEmpty((string) joinedColumnMap.r(joinPath))) {
 						column = path;
 					}
 					if (inValueGroup) {
@@ -1154,7 +1154,7 @@ namespace ODataProvider {
 					if (includeElementOrder) {
 						orderValue = (string) columnMap.r(path);
 					}
-				} else if (hasColumnMap && inRepeatGroup && !StringHelper.GD(repeatXPath) && columnMap.ContainsKey(wildcardPath.ToString())) {
+				} else if (hasColumnMap && inRepeatGroup && !StringHelper.IsNullOrEmpty(repeatXPath) && columnMap.ContainsKey(wildcardPath.ToString())) {
 					column = wildcardPath.ToString();
 					if (includeElementOrder) {
 						orderValue = (string) columnMap.r(wildcardPath.ToString());
@@ -1181,7 +1181,7 @@ namespace ODataProvider {
 								column = TextHelper.Substring(column, 0, column.Length-suffix.Length);   
 							}
 						}
-						if(useNamespacePrefix && !StringHelper.GD(currentPrefix)) {
+						if(useNamespacePrefix && !StringHelper.IsNullOrEmpty(currentPrefix)) {
 							column = currentPrefix + ":" + column;
 						}
 						if (includeElementOrder) {
@@ -1268,7 +1268,7 @@ namespace ODataProvider {
 						pendingRows = new EventQueue();
 					} else {
 						// The row is output unless it is the empty parent of a wildcard repeating element.
-						if((skipEmptyRepeats || !hasExcludedPaths) && (StringHelper.GD(repeatXPath) || !(currentPath + "/*").Equals(repeatXPath))) {
+						if((skipEmptyRepeats || !hasExcludedPaths) && (StringHelper.IsNullOrEmpty(repeatXPath) || !(currentPath + "/*").Equals(repeatXPath))) {
 							currentRow.vQ(elementIndexes.e());
 							if (includeElementName) {
 								AddValue(elementNameColumn, repeatElementName);
@@ -1286,7 +1286,7 @@ namespace ODataProvider {
 					currentRow = new EventQueue();
 					openNullIndexes.Clear();
 					hasOpenNull = false;
-					if (!StringHelper.GD(repeatXPath)) {
+					if (!StringHelper.IsNullOrEmpty(repeatXPath)) {
 						currentPath = TextHelper.Substring(repeatXPath, 0, repeatXPath.Length-2);
 					}
 				} else {

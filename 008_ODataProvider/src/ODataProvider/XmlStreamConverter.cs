@@ -222,7 +222,7 @@ namespace ODataProvider {
 				path = this.pathBuilder.ToString();
 				if (this.hasWildcards) {
 					string wildcardPath = this.ResolveWildcardPath(path);
-					if (StringHelper.GD(wildcardPath) == false) {
+					if (StringHelper.IsNullOrEmpty(wildcardPath) == false) {
 						if (this.outputBuffer.CurrentPath().Equals(wildcardPath) == false) {
 							this.FlushItems();
 							this.outputBuffer.EnterPath(wildcardPath);
@@ -401,7 +401,7 @@ namespace ODataProvider {
 			string path = this.pathBuilder.ToString();
 			// Remembers the text at previousPath until the page title has been set, for use by
 			// EnsurePageProvider.
-			if (!this.pageProviderCreated && !StringHelper.GD(this.previousPath) && this.previousPath.Equals(path)) {
+			if (!this.pageProviderCreated && !StringHelper.IsNullOrEmpty(this.previousPath) && this.previousPath.Equals(path)) {
 				this.lastValue = this.valueBuilder.ToString();
 			}
 			if (this.hasPathMap && this.pathMap.ContainsKey(path)) {
@@ -470,7 +470,7 @@ namespace ODataProvider {
 		protected internal void EnsurePageProvider() {
 			// The page title is set at most once, and only after a non-empty title value has been
 			// captured.
-			if (this.pageProviderCreated || StringHelper.GD(this.lastValue)) {
+			if (this.pageProviderCreated || StringHelper.IsNullOrEmpty(this.lastValue)) {
 				return;
 			}
 			PageProvider provider = (PageProvider)this.context.GetContextProperty("PAGEPROVIDER");

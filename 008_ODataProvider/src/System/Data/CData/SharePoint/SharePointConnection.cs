@@ -293,7 +293,7 @@ set
       get {
         string catalog = DataConnection.GetCatalogName();
         // An empty catalog name is reported as null.
-        return StringHelper.GD(catalog) ? null : catalog;
+        return StringHelper.IsNullOrEmpty(catalog) ? null : catalog;
       }
     }
 
